@@ -1,0 +1,439 @@
+#pragma warning disable 1591
+
+namespace CloudStorage
+{
+    #region Imports
+
+    using System;
+    
+
+    using System.Threading.Tasks;
+
+    #endregion
+    
+internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, ICloudClient
+{
+    #region OtherMethods
+
+    private void BuildRequestUrl(string url, global::CloudStorage.TextBuffer2 buffer)
+    {
+          buffer.S(url);
+          buffer.I();
+          int queryStart;
+          // Each entry of headers2 is also passed to jR before the address is built.
+          for (int headerIndex = 0; headerIndex < headers2.Count; headerIndex++) {
+              global::CloudStorage.QueryParam header = (global::CloudStorage.QueryParam)headers2[headerIndex];
+              jR(header.x(), header.I());
+          }
+
+          queryStart = buffer.eM('?');
+          if (queryStart > -1) {
+              global::CloudStorage.StringList2 pairs = new global::CloudStorage.StringList2();
+              a(buffer.ek(queryStart + 1), "&", pairs);
+              // Cuts the buffer back to the part before '?'. The old query pairs were saved above
+              // and are written again, with the other parameters, by the loop below.
+              buffer.n(0, queryStart);
+
+              global::CloudStorage.TextBuffer2 name = new global::CloudStorage.TextBuffer2();
+              global::CloudStorage.TextBuffer2 value = new global::CloudStorage.TextBuffer2();
+
+              for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
+                  name.S(pairs.U(pairIndex));
+                  int separator = name.eM('=');
+                  // A pair without '=' gets an empty value, and a pair whose value follows a
+                  // leading '=' (an empty name) is dropped rather than added with no name.
+                  if (separator < 0 || !(separator < name.W()-1)) {
+                      value.D();
+                  }
+                  else if (separator > 0) {
+                      value.S(name.ek(separator + 1));
+                      name.n(0, separator);
+                  }
+                  else {
+                      continue;
+                  }
+
+                  jR(name.K(), value.K());
+              }
+          }
+
+          for (int paramIndex = 0; paramIndex < icp.Count; paramIndex++) {
+              global::CloudStorage.QueryParam param = (global::CloudStorage.QueryParam)icp[paramIndex];
+
+              // The first parameter opens the query with '?', and every later one is joined with
+              // '&'.
+              buffer.r(paramIndex > 0 ? '&' : '?');
+              buffer.eO(param.x());
+              buffer.r('=');
+              buffer.eO(param.I());
+          }
+    }
+
+    /// <summary>
+    /// Parses the Request Headers.
+    ///
+    /// Note that headers may be spread over multiple lines; a line without a colon continues the previous header.
+    /// </summary>
+    protected internal void ParseHeaders()
+    {
+      global::CloudStorage.TextBuffer2 line = new global::CloudStorage.TextBuffer2();
+      global::CloudStorage.HeaderParser2 lines = new global::CloudStorage.HeaderParser2();
+
+      global::CloudStorage.Header header = null;
+
+      // The stored text is split on CRLF, so a bare LF does not end a line.
+      lines.C(remoteFileId.K(), "\r\n");
+      lines.M(true);
+      while (lines.o()) {
+        line.S(lines.e());
+
+        int colon = line.eM(':');
+        if (colon >= 0) {
+          header = new global::CloudStorage.Header();
+          header.C(line.K(), colon);
+
+          line.eX(colon + 1);
+          line.x();
+
+          header.e(line.K());
+          ico.Add(header);
+        }
+        else if (header != null) {
+          line.x();
+
+          header.l(" ");
+          header.l(line.K());
+        }
+      }
+    }
+
+    private void SerializeHeaders()
+    {
+          global::CloudStorage.TextBuffer2 text = new global::CloudStorage.TextBuffer2();
+
+          global::CloudStorage.QueryParam header = null;
+          for (int headerIndex = 0; headerIndex < ico.Count; headerIndex++) {
+              header = (global::CloudStorage.QueryParam)ico[headerIndex];
+              // Each entry is written as "name: value" and ended with CRLF.
+              text.v(header.x());
+              text.v(": ");
+              text.v(header.I());
+              text.v("\r\n");
+          }
+
+          base.ih(text.K());
+    }
+
+    #region LDR::DoReset
+
+    /// <summary>
+    /// Resets reusable transaction properties in preparation for begining a transaction.
+    /// </summary>
+    protected internal override void ResetState()
+    {
+      // ResetState puts authStage back to 0, and AuthorizeAsync sets it to -1 before its request.
+      authStage = 0;
+
+      // After a cancel, only the two collections are cleared and the base reset is skipped. The
+      // six base values below are cleared in both cases.
+      if (isCancelled) {
+        ico.Clear();
+        headers2.Clear();
+      }
+      else {
+        base.ResetState();
+      }
+
+      base.ir("");
+      base.@in("");
+      base.GB("");
+      base.LX("");
+      base.ih("");
+      base.GN("");
+    }
+
+    #endregion
+
+    #endregion
+
+    private async Task EnsureAuthorizedAsync()
+    {
+      await base.AuthorizeAccountAsync();
+      C();
+    }
+
+    #region BasicMethods
+
+    private async Task<string> ResolvePropertyAsync(global::CloudStorage.CommandRequest request)
+    {
+      // Each name answers a read when a() is true and returns "" after a write. APIURL and
+      // APIVersion have no write branch, so a write to them falls through to base.G.
+      if (request.H("APIURL") && request.a()) {
+        return apiUrl.K();
+      }
+
+      if (request.H("APIVersion") && request.a()) {
+        return "v2";
+      }
+
+      if (request.H("ClientModifiedTime")) {
+        if (request.a()) {
+          return sessionHeaders.K();
+        }
+
+        else {
+          sessionHeaders.S(request.U());
+          return "";
+        }
+      }
+
+      if (request.H("DownloadAuthToken")) {
+        if (request.a()) {
+          return cwn.K();
+        }
+        cwn.S(request.U());
+        return "";
+      }
+
+      if (request.H("DownloadURL")) {
+        if (request.a()) {
+          return cwo.K();
+        }
+        cwo.S(request.U());
+        return "";
+      }
+
+      if (request.H("FragmentSize")) {
+        if (request.a()) {
+          return GetFragmentSize().ToString()??"";
+        }
+        SetFragmentSize(request.J());
+        return "";
+      }
+
+      if (request.H("IfRevision")) {
+        if (request.a()) {
+          return responseBody.K();
+        }
+        responseBody.S(request.U());
+        return "";
+      }
+
+      if (request.H("ListWithMetadata")) {
+        if (request.a()) {
+          // Boolean settings read back as "True" or "False".
+          return isFinished == true ? "True" : "False" ;
+        }
+        isFinished = request.T();
+        return "";
+      }
+
+      if (request.H("MaxAppKeyResults")) {
+        if (request.a()) {
+          return GetMaxAppKeyResults().ToString()??"";
+        }
+        SetMaxAppKeyResults(request.J());
+        return "";
+      }
+
+      if (request.H("MaxPartResults")) {
+        if (request.a()) {
+          return GetMaxPartResults().ToString()??"";
+        }
+        SetMaxPartResults(request.J());
+        return "";
+      }
+
+      if (request.H("MaxResults")) {
+        if (request.a()) {
+          return GetMaxResults().ToString()??"";
+        }
+        SetMaxResults(request.J());
+        return "";
+      }
+
+      if (request.H("ResumableUploadState")) {
+        if (request.a()) {
+          return GetResumableUploadState();
+        }
+        SetResumableUploadState(request.U());
+        return "";
+      }
+
+      if (request.H("SendMetadataOnCopy")) {
+        if (request.a()) {
+          return isDirty == true ? "True" : "False" ;
+        }
+        isDirty = request.T();
+        return "";
+      }
+
+      if (request.H("SimpleUploadLimit")) {
+        if (request.a()) {
+          return GetSimpleUploadLimit().ToString()??"";
+        }
+        SetSimpleUploadLimit(request.K());
+        return "";
+      }
+
+      // Names not handled here are resolved by the base class.
+      return (await base.G(request));
+    }
+
+    #endregion
+
+    private async Task AuthorizeAsync()
+    {
+      // Both values must be present before any request state is changed.
+      jy(bucketName.K(), "The ApplicationKeyId property must be set before calling this method.");
+      jy(bucketId.K(), "The ApplicationKey property must be set before calling this method.");
+      ig(0);
+
+      base.ir(bucketName.K());
+      base.@in(bucketId.K());
+      authStage = -1;
+      await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
+      await FlushBuffersAsync();
+    }
+
+
+
+    private async Task FinishLargeFileAsync(string fileId)
+    {
+      global::CloudStorage.ObjectList2 parts;
+      global::CloudStorage.PartInfo2 currentPart;
+      global::CloudStorage.TextBuffer2 finishRequest;
+      
+      int partIndex;
+      
+      // Earlier work is waited for before the file id is checked.
+      await WaitForCompletionAsync();
+
+      W(fileId, "MultipartFileId must be specified when calling this method.", true);
+
+      try
+      {
+        icq = true;
+        eh();
+        parts = new global::CloudStorage.ObjectList2();
+
+        ics.D();
+        // Parts are listed in pages of up to 1000 until ics comes back empty. The whole list must
+        // be gathered first, because the SHA-1 array is written in listed order.
+        do {
+          await ProcessPartAsync(fileId, 1000, false, parts, ics);
+        }
+        while (ics.W() > 0);
+
+        finishRequest = new global::CloudStorage.TextBuffer2();
+        BuildApiUrl("b2_finish_large_file", finishRequest);
+
+        base.K();
+
+        await dud.Lq();
+        await base.i("fileId", fileId);
+
+        await dud.W("partSha1Array");
+        await dud.Lr();
+
+        currentPart = null;
+
+        for (partIndex = 0; partIndex < parts.Count; partIndex++) {
+          currentPart = (global::CloudStorage.PartInfo2)parts[partIndex];
+
+          await dud.C(currentPart.T(), 2);
+        }
+        await dud.Ln();
+        await dud.LE();
+
+        await T(finishRequest.K(), 2, dud.r());
+
+        parts = null;
+        finishRequest = null;
+        currentPart = null;
+      }
+      finally
+      {
+        // The flag and the request state are reset even if listing or finishing fails.
+        icq = false;
+        ResetState();
+      }
+    }
+
+    private async Task CancelLargeFileAsync(string fileId)
+    {
+      global::CloudStorage.TextBuffer2 request;
+      await WaitForCompletionAsync();
+
+      W(fileId, "MultipartFileId must be specified when calling this method.", true);
+
+      request = new global::CloudStorage.TextBuffer2();
+      BuildApiUrl("b2_cancel_large_file", request);
+      // The file id goes in as a query parameter, so it must be added after BuildApiUrl.
+      jR("fileId", fileId);
+
+      await T(request.K(), 1, "");
+
+    }
+
+    private async Task AddFileEntryAsync(string name, string value)
+    {
+      // A name is required, but any value, including empty, is accepted. Nothing is awaited, so
+      // the entry is added at once.
+      jy(name, "Name must be specified when calling this method.");
+      FileInfoEntry2 fileEntry = new FileInfoEntry2();
+      fileEntry.J(name);
+      fileEntry.p(value);
+      pendingParts.Add(fileEntry);
+    }
+
+    private async Task AddRequestHeaderAsync(string name, string value)
+    {
+      U(headers2, name, value, false);
+    }
+
+
+    public void FireAppKeyList(string keyId, string keyName, string capabilities, string bucketId, string namePrefix, long expirationTime)
+    {
+      // Each event is dropped when no listener is attached.
+      if (listener != null) {
+        listener.FireAppKeyList(keyId, keyName, capabilities, bucketId, namePrefix, expirationTime);
+      }
+    }
+    
+    public void FireBucketList(string bucketId, string bucketName, string bucketType, long revision)
+    {
+      if (listener != null) {
+        listener.FireBucketList(bucketId, bucketName, bucketType, revision);
+      }
+    }
+    
+    public void FireFileList(string fileName, string fileId, string contentType, long contentLength, string contentSha1, long uploadTimestamp, long lastModified, string contentMd5, string action)
+    {
+      if (listener != null) {
+        listener.FireFileList(fileName, fileId, contentType, contentLength, contentSha1, uploadTimestamp, lastModified, contentMd5, action);
+      }
+    }
+    
+    public override void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt)
+    {
+      if (listener != null) {
+        listener.FireFragmentComplete(fragmentNumber, fragmentCount, interrupt);
+      }
+    }
+    
+    public void FireMetadataList(string fileName, string fileId, string name, string value)
+    {
+      if (listener != null) {
+        listener.FireMetadataList(fileName, fileId, name, value);
+      }
+    }
+    
+    public void FirePartList(int partNumber, string contentSha1, long contentLength, long uploadTimestamp, string contentMd5)
+    {
+      if (listener != null) {
+        listener.FirePartList(partNumber, contentSha1, contentLength, uploadTimestamp, contentMd5);
+      }
+    }
+  }
+}

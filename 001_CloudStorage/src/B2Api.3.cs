@@ -1,0 +1,107 @@
+using System;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+    partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
+        /// <summary>
+        /// Returns the value read from "/json/fileId" in the response.
+        /// </summary>
+        public async Task<string> CopyFileAsync(string sourceFileId, string destinationBucketId, string fileName) {
+            await pd();
+            W(sourceFileId, "SrcFileId must be specified when calling this method.", true);
+            W(fileName, "DestFileName must be specified when calling this method.", true);
+            TextBuffer2 request = new TextBuffer2();
+            W("b2_copy_file", request);
+            K();
+            await dud.Lq();
+            await i("sourceFileId", sourceFileId);
+            await f("destinationBucketId", destinationBucketId, 2);
+            await i("fileName", fileName);
+            await f("range", icg.K(), 2);
+            // Metadata is replaced only when this flag is set and at least one of these three
+            // sources holds something; otherwise the copy keeps the source file's metadata.
+            if (cwx && (cwl.W() > 0 || s.W() > 0 || cwf.Count > 0)) {
+                await i("metadataDirective", "REPLACE");
+                // Without an explicit content type, "b2/x-auto" is sent in its place.
+                await i("contentType", cwl.W() > 0 ? cwl.K() : "b2/x-auto");
+                await g("fileInfo", false);
+            } else {
+                await i("metadataDirective", "COPY");
+            }
+            await dud.LE();
+            await T(request.K(), 2, dud.r());
+            v("/json/fileId");
+            return I();
+        }
+        /// <summary>
+        /// Copies into part number partNumber of the large file multipartFileId; nothing is read
+        /// from the response.
+        /// </summary>
+        public async Task CopyPartAsync(string sourceFileId, string multipartFileId, int partNumber) {
+            await pd();
+            W(sourceFileId, "SrcFileId must be specified when calling this method.", true);
+            W(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+            TextBuffer2 request = new TextBuffer2();
+            W("b2_copy_part", request);
+            K();
+            await dud.Lq();
+            await i("sourceFileId", sourceFileId);
+            await i("largeFileId", multipartFileId);
+            await f("partNumber", partNumber);
+            await f("range", icg.K(), 2);
+            await dud.LE();
+            await T(request.K(), 2, dud.r());
+        }
+        public async Task<string> CreateKeyAsync(string keyName, string capabilities, string bucketId, string allowedPrefix, long validDurationInSeconds) {
+            await pd();
+            jy(keyName, "KeyName must be specified when calling this method.");
+            jy(capabilities, "Capabilities cannot be empty.");
+            // A prefix limit without a bucket limit is rejected before any request is built.
+            if (W(bucketId) == 0 && W(allowedPrefix) > 0) throw new ApiException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
+            TextBuffer2 request = new TextBuffer2();
+            StringList2 capabilityList = new StringList2();
+            W("b2_create_key", request);
+            // The capabilities string is split on commas, so "readFiles,writeFiles" yields a
+            // two-item list.
+            this.a(capabilities, ",", capabilityList);
+            K();
+            await dud.Lq();
+            await i("accountId", cwb.e());
+            await H("capabilities", capabilityList, 2);
+            await i("keyName", keyName);
+            // Zero or a negative duration leaves the field out of the request entirely.
+            if (validDurationInSeconds > 0) await m("validDurationInSeconds", validDurationInSeconds);
+            await f("bucketId", bucketId, 2);
+            await f("namePrefix", allowedPrefix, 2);
+            await dud.LE();
+            await T(request.K(), 2, dud.r());
+            // The result is the key id, a newline, then the key itself, for example "id\nsecret";
+            // callers must split on the first newline.
+            v("/json/applicationKeyId");
+            ics.S(I());
+            ics.r('\n');
+            v("/json/applicationKey");
+            ics.v(I());
+            return ics.K();
+        }
+        public async Task<string> CreateBucketAsync(string bucketName, string bucketType) {
+            await pd();
+            W(bucketName, "BucketName must be specified when calling this method.", true);
+            // An empty bucket type falls back to "allPrivate".
+            if (W(bucketType) == 0) bucketType = "allPrivate";
+            TextBuffer2 request = new TextBuffer2();
+            W("b2_create_bucket", request);
+            K();
+            await dud.Lq();
+            await i("accountId", cwb.e());
+            await i("bucketName", bucketName);
+            await i("bucketType", bucketType);
+            await g("bucketInfo", false);
+            await dud.LE();
+            await T(request.K(), 2, dud.r());
+            // Returns the new bucket's id from the response.
+            v("/json/bucketId");
+            return I();
+        }
+    }
+}

@@ -1,0 +1,129 @@
+namespace CloudStorage
+{
+    using System;
+    using System.Threading.Tasks;
+
+    //---------------------------------------------------------------
+
+    internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, ICloudClient
+    {
+        //---------------------------------------------------------------
+        private async Task WriteBytesAsync(ByteBuffer2 Options, string fileName)
+        {
+            // Stage 3 makes an auth-token error clear the resumable name and hash and raise 702.
+            authStage = 3;
+            SetUploadUrl(resumableFileName.K());
+            AddRequestHeaderInt("X-Bz-Part-Number", resumablePartNumber);
+            AddRequestHeader("X-Bz-Content-Sha1", fileName);
+            await UploadPartAsync(
+                resumableUploadHash.K(),
+                2,
+                Options.b(),
+                Options.r(),
+                true
+            );
+            // Reached only when the upload did not throw, so a failed part keeps its start offset
+            // and part number and is sent again under the same number.
+            StartByte = StartByte + Options.r();
+            resumablePartNumber = resumablePartNumber + 1;
+        }
+
+        private async Task UploadPartAsync(
+            string fileName,
+            int partIndex,
+            byte[] data,
+            int length,
+            bool isFinal)
+        {
+            // A negative length means the whole array.
+            if (length < 0)
+                length = data.Length;
+            TextBuffer2 response = new TextBuffer2();
+            try
+            {
+                if (authStage == 0)
+                {
+                    GB(lastError.K());
+                }
+                BuildRequestUrl(fileName, response);
+                ParseHeaders();
+                SerializeHeaders();
+                LW(response.K());
+                x(data, 0, length);
+                await SendWithRetryAsync(partIndex, isFinal);
+            }
+            finally
+            {
+                if (!LogRequestResponse)
+                    ClearLogs();
+                LogTransfer();
+                ResetState();
+            }
+        }
+
+        //---------------------------------------------------------------
+        // All errors pass through this method.
+        private async Task ProcessErrorResponseAsync(TextBuffer2 response)
+        {
+            TextBuffer2 log = new TextBuffer2();
+            r();
+            try
+            {
+                due.p(response.K());
+                await due.LP();
+                due.C("/json/code");
+                log.I("Server Error [%s]", new object[1]
+                {
+                    I()
+                });
+                bool hasMessage = await l("/json/message");
+                if (hasMessage)
+                {
+                    if (!pJ())
+                        log.M(": %s", new object[1]
+                        {
+                            (object) I()
+                        });
+                }
+            }
+            catch (Exception)
+            {
+                log.n(response.r());
+            }
+            if (log.eJ("bad_auth_token") ||
+                log.eJ("expired_auth_token"))
+            {
+                int errorCode = 700;
+                int authState = authStage;
+                // Stages 2 and 3 give 702, stage 1 gives 701, and stage 0 or any other stage keeps
+                // 700. Only stage 0 clears lastError.
+                switch (authState)
+                {
+                case 0:
+                    lastError.D();
+                    break;
+                case 1:
+                    errorCode = 701;
+                    break;
+                case 3:
+                    resumableFileName.D();
+                    resumableUploadHash.D();
+                    errorCode = 702;
+                    break;
+                case 2:
+                    errorCode = 702;
+                    break;
+                }
+                throw new ApiException(errorCode, log.K());
+            }
+            if (log.eJ("service_unavailable") &&
+                log.eJ("busy"))
+                throw new ApiException(702, log.K());
+            if (log.eJ("unauthorized") || log.eJ("unsupported"))
+                throw new ApiException(603, log.K());
+            // Every path ends in a throw, so this method never returns normally.
+            throw new ApiException(600, log.K());
+        }
+    }
+    //---------------------------------------------------------------
+}

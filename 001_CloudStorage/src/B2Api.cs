@@ -1,0 +1,872 @@
+using System;
+using System.IO;
+using CloudStorage;
+
+namespace CloudStorage {
+internal partial class B2Api : 
+ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
+	private AccountState accountState = new AccountState();
+	private ObjectList2 headers = new ObjectList2();
+	private TextBuffer2 apiUrl = new TextBuffer2();
+	private TextBuffer2 sessionToken = new TextBuffer2();
+	private TextBuffer2 bucketId = new TextBuffer2();
+	private TextBuffer2 bucketName = new TextBuffer2();
+	private ObjectList2 files = new ObjectList2();
+	private TextBuffer2 sessionHeaders = new TextBuffer2();
+	private TextBuffer2 uploadUrl = new TextBuffer2();
+	private TextBuffer2 uploadAuthToken = new TextBuffer2();
+	private TextBuffer2 auxiliaryValue = new TextBuffer2();
+	private TextBuffer2 auxiliaryValue2 = new TextBuffer2();
+	private ByteBuffer2 bufferedData = new ByteBuffer2();
+	private TextBuffer2 fileName = new TextBuffer2();
+	private ObjectList2 partList = new ObjectList2();
+	private TextBuffer2 responseBody = new TextBuffer2();
+	private ObjectList2 pendingParts = new ObjectList2();
+	private TextBuffer2 fileId = new TextBuffer2();
+	private ObjectList2 metadata = new ObjectList2();
+	private TextBuffer2 contentType = new TextBuffer2();
+	private ObjectList2 headers2 = new ObjectList2();
+	private TextBuffer2 remoteFileId = new TextBuffer2();
+	private TextBuffer2 targetPath = new TextBuffer2();
+	private TextBuffer2 resumableFileName = new TextBuffer2();
+	private TextBuffer2 resumableUploadId = new TextBuffer2();
+	private TextBuffer2 resumableUploadHash = new TextBuffer2();
+	private bool isFinished;
+	/// <summary>
+	/// Here and in the next two fields, -1 is the value Reset gives. The setters accept -1 next to
+	/// their positive ranges.
+	/// </summary>
+	private int maxAppKeyResults;
+	private int maxPartResults;
+	private int maxResults;
+	private bool isDirty;
+	/// <summary>
+	/// Holds -1 after Reset; SetSimpleUploadLimit refuses anything lower.
+	/// </summary>
+	protected internal long simpleUploadLimit;
+	/// <summary>
+	/// Zero or less means there is no resumable state, and GetResumableUploadState then returns an
+	/// empty string.
+	/// </summary>
+	private int resumablePartNumber;
+	/// <summary>
+	/// Set only when the host passed to the constructor implements IUploadSource; otherwise it
+	/// stays null.
+	/// </summary>
+	private IUploadSource listener = null;
+	private TextBuffer2 lastError = new TextBuffer2();
+	private int authStage;
+	/// <summary>
+	/// Raised by the bucket id and bucket name setters when an already stored value changes. Only
+	/// Reset clears it.
+	/// </summary>
+	private bool isInconsistent;
+	private bool isCancelled;
+	private int currentStep;
+	/// <summary>
+	/// The host may be any object; only an IUploadSource host becomes the listener. Reset runs last
+	/// so every field starts from its default.
+	/// </summary>
+	public B2Api (Object host, Object context) : base (host, context) {
+		if (host is IUploadSource) listener = (IUploadSource)host;
+		this.Reset();
+	}
+	/// <summary>
+	/// Puts every setting and buffer back to its starting value. Limits and fragment size become
+	/// -1, the resumable part number becomes 0, DisableResume becomes true, and all flags become
+	/// false.
+	/// </summary>
+	private void Reset() {
+		isInconsistent = false;
+		authStage = 0;
+		FragmentBufferSize = -1;
+		currentStep = -1;
+		isFinished = false;
+		maxAppKeyResults = -1;
+		maxPartResults = -1;
+		this.maxResults = -1;
+		resumablePartNumber = 0;
+		// Resume stays off after every Reset until a caller turns it on.
+		DisableResume = true;
+		isDirty = false;
+		simpleUploadLimit = -1L;
+		isCancelled = false;
+		accountState.v();
+		apiUrl.D();
+		sessionToken.D();
+		headers.Clear();
+		bucketId.D();
+		bucketName.D();
+		lastError.D();
+		resumableFileName.D();
+		resumableUploadId.D();
+		resumableUploadHash.D();
+		files.Clear();
+		sessionHeaders.D();
+		uploadUrl.D();
+		uploadAuthToken.D();
+		auxiliaryValue.D();
+		auxiliaryValue2.D();
+		bufferedData.l();
+		fileName.D();
+		partList.Clear();
+		responseBody.D();
+		pendingParts.Clear();
+		fileId.D();
+		this.metadata.Clear();
+		contentType.D();
+		headers2.Clear();
+		remoteFileId.D();
+		targetPath.D();
+	}
+	public AccountState GetAccountState() {
+		return accountState;
+	}
+	public String GetSessionToken() {
+		return sessionToken.K();
+	}
+	public void SetSessionToken(String value) {
+		sessionToken.S(value);
+	}
+	public ObjectList2 GetHeaders() {
+		return headers;
+	}
+	public String GetBucketId() {
+		return bucketId.K();
+	}
+	public void SetBucketId(String value) {
+		// The comparison runs against the stored id before it is overwritten. Once raised,
+		// isInconsistent stays true until Reset, the only place in this class that lowers it.
+		if (bucketId.W() > 0 && !bucketId.Z(value)) isInconsistent = true;
+		bucketId.S(value);
+	}
+	public String GetBucketName() {
+		return bucketName.K();
+	}
+	public void SetBucketName(String value) {
+		// Same rule as SetBucketId, applied to the bucket name. Both setters share the one
+		// isInconsistent flag.
+		if (bucketName.W() > 0 && !bucketName.Z(value)) isInconsistent = true;
+		bucketName.S(value);
+	}
+	public ObjectList2 GetFiles() {
+		return files;
+	}
+	public String GetUploadUrl() {
+		return uploadUrl.K();
+	}
+	public void SetUploadUrl2(String value) {
+		uploadUrl.S(value);
+	}
+	public String GetUploadAuthToken() {
+		return uploadAuthToken.K();
+	}
+	public void SetUploadAuthToken(String value) {
+		uploadAuthToken.S(value);
+	}
+	public byte[] GetBufferedData() {
+		return bufferedData.b();
+	}
+	public void SetBufferedData(byte[] value) {
+		bufferedData.I(value);
+	}
+	public String GetFileName() {
+		return fileName.K();
+	}
+	public void SetFileName(String value) {
+		fileName.S(value);
+	}
+	public ObjectList2 GetPartList() {
+		return partList;
+	}
+	public override int GetFragmentSize() {
+		return FragmentBufferSize;
+	}
+	public override void SetFragmentSize(int value) {
+		// 5242880 is 5 × 1024 × 1024 bytes, so the smallest fragment is 5 MiB; the upper bound
+		// equals int.MaxValue. The -1 that Reset stores can never be set back through this setter.
+		if (value < 5242880 || value > 2147483647) throw new ApiException(202, "Valid values for FragmentSize are 5242880 to 2147483647, inclusive.");
+		FragmentBufferSize = value;
+	}
+	private int GetMaxAppKeyResults() {
+		return maxAppKeyResults;
+	}
+	private void SetMaxAppKeyResults(int value) {
+		// -1 is accepted alongside 1..10000, while 0 and every other negative value throw.
+		// Example: 10000 passes, but 10001 and 0 throw.
+		if (!(value == -1 || value >= 1) || value > 10000) throw new ApiException(202, "Valid values for MaxAppKeyResults are -1 or 1-10000 (inclusive).");
+		maxAppKeyResults = value;
+	}
+	private int GetMaxPartResults() {
+		return maxPartResults;
+	}
+	private void SetMaxPartResults(int value) {
+		// Same shape as SetMaxAppKeyResults but capped at 1000: only -1 or 1..1000.
+		if (!(value == -1 || value >= 1) || value > 1000) throw new ApiException(202, "Valid values for MaxPartResults are -1 or 1-1000 (inclusive).");
+		maxPartResults = value;
+	}
+	private int GetMaxResults() {
+		return this.maxResults;
+	}
+	private void SetMaxResults(int value) {
+		// Only -1 or 1..10000, matching SetMaxAppKeyResults.
+		if (!(value == -1 || value >= 1) || value > 10000) throw new ApiException(202, "Valid values for MaxResults are -1 or 1-10000 (inclusive).");
+		this.maxResults = value;
+	}
+	public ObjectList2 GetPendingParts() {
+		return pendingParts;
+	}
+	public String GetRemoteFileId() {
+		return remoteFileId.K();
+	}
+	public void SetRemoteFileId(String value) {
+		remoteFileId.S(value);
+	}
+	public String GetFileId() {
+		return fileId.K();
+	}
+	public void SetFileId(String value) {
+		fileId.S(value);
+	}
+	public ObjectList2 GetFileSizes() {
+		return this.metadata;
+	}
+	public String GetContentType() {
+		return contentType.K();
+	}
+	public void SetContentType(String value) {
+		contentType.S(value);
+	}
+	public ObjectList2 GetLargeFileSha1s() {
+		return headers2;
+	}
+	/// <summary>
+	/// The SHA-1 value lives in the base RangeHeader buffer. Setting one replaces the other, and
+	/// anything else writing RangeHeader changes what this getter returns.
+	/// </summary>
+	public String GetSha1Value() {
+		return RangeHeader.K();
+	}
+	public void SetSha1Value(String value) {
+		RangeHeader.S(value);
+	}
+	/// <summary>
+	/// Returns an empty string, meaning nothing to resume, unless resumablePartNumber is positive
+	/// and resumableUploadId has a positive W(). Otherwise the fields are joined with the
+	/// "&lt;#[|]#&gt;" separator: upload id, then part number, then the hash and file name as a
+	/// pair. Example: id U at part 3 gives "U&lt;#[|]#&gt;3", or
+	/// "U&lt;#[|]#&gt;3&lt;#[|]#&gt;H&lt;#[|]#&gt;N" with hash H and name N.
+	/// </summary>
+	public String GetResumableUploadState() {
+		if (resumablePartNumber <= 0 || resumableUploadId.W() == 0) return "";
+		else {
+			ExtraBuffer.eG(resumableUploadId);
+			ExtraBuffer.v("<#[|]#>");
+			ExtraBuffer.M(resumablePartNumber);
+			// Hash and file name are written together or not at all, so the result always has two
+			// or four fields. Those are exactly the two counts SetResumableUploadState accepts.
+			if (resumableUploadHash.W() > 0 && resumableFileName.W() > 0) {
+				ExtraBuffer.v("<#[|]#>");
+				ExtraBuffer.v(resumableUploadHash.K());
+				ExtraBuffer.v("<#[|]#>");
+				ExtraBuffer.v(resumableFileName.K());
+			}
+			return ExtraBuffer.K();
+		}
+	}
+	/// <summary>
+	/// Accepts the string produced by GetResumableUploadState. Any field count other than two or
+	/// four throws ApiException 202 before any field is stored.
+	/// </summary>
+	public void SetResumableUploadState(String value) {
+		StringList2 parts = new StringList2();
+		ParseValues(value, "<#[|]#>", parts);
+		if (parts.U() != 2 && !(parts.U() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
+		resumableUploadId.S(parts.U(0));
+		resumablePartNumber = parts.l(1);
+		// The part number must be positive; zero or a negative number is rejected. This matches
+		// the getter, which treats a non-positive part number as no saved state.
+		if (!(resumablePartNumber > 0)) throw new ApiException(202, "Invalid ResumableUploadState value.");
+		// Only a four-field value touches the hash and file name.
+		if (parts.U() == 4) {
+			resumableUploadHash.S(parts.U(2));
+			resumableFileName.S(parts.U(3));
+		}
+	}
+	public long GetSimpleUploadLimit() {
+		return simpleUploadLimit;
+	}
+	public void SetSimpleUploadLimit(long value) {
+		// -1 is the lowest allowed value and is the value Reset stores. Zero and any positive
+		// limit are accepted; anything below -1 throws.
+		if (value < -1L) throw new ApiException(202, "Invalid SimpleUploadLimit value.");
+		simpleUploadLimit = value;
+	}
+	public String GetTargetPath() {
+		return targetPath.K();
+	}
+	public void SetTargetPath(String value) {
+		targetPath.S(value);
+	}
+	/// <summary>
+	/// Every async entry below follows one pattern: a fresh state machine per call, its owner set
+	/// to this instance, inputs copied onto it, state -1, then Start. Calls therefore keep separate
+	/// machine state but all read and write this instance's shared fields.
+	/// </summary>
+	public override System.Threading.Tasks.Task ExecuteBaseAsync() {
+		EnsureAuthorizedStateMachine machine = new EnsureAuthorizedStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.state = -1;
+		// Start runs the machine on the calling thread up to its first pending await. The returned
+		// task completes when the machine finishes.
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	/// <summary>
+	/// The string result of the request comes from the machine through the builder's
+	/// Task&lt;string&gt;.
+	/// </summary>
+	protected internal override System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
+		PropertyResolveStateMachine machine = new PropertyResolveStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.owner = this;
+		machine.request = request;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task GetBucketAsync(String id) {
+		CancelLargeFileStateMachine machine = new CancelLargeFileStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.fileId = id;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task ListFileNamesAsync(String name, String value) {
+		AddFileEntryStateMachine machine = new AddFileEntryStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.name = name;
+		machine.entryValue = value;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task ListFileVersionsAsync(String primaryValue, String secondaryValue) {
+		SendWithHeadersStateMachine machine = new SendWithHeadersStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.primaryValue = primaryValue;
+		machine.secondaryValue = secondaryValue;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task DeleteBucketAsync() {
+		AuthorizeAccountStateMachine2 machine = new AuthorizeAccountStateMachine2();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task CreateBucketAsync(String id) {
+		FinishLargeFileStateMachine machine = new FinishLargeFileStateMachine();
+		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.owner = this;
+		machine.fileId = id;
+		machine.state = -1;
+		machine.builder.Start(ref machine);
+		return machine.builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> StartLargeFileAsync(String sourceFileId, String destinationBucketId, String name) {
+		CopyFileStateMachine machine = new CopyFileStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.SourceFileId = sourceFileId;
+		machine.DestinationBucketId = destinationBucketId;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task UploadPartAsync(String sourceFileId, String multipartFileId, int partNumber) {
+		CopyPartStateMachine machine = new CopyPartStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.SourceFileId = sourceFileId;
+		machine.MultipartFileId = multipartFileId;
+		machine.PartNumber = partNumber;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> UploadFileAsync(String keyName, String capabilities, String bucket, String allowedPrefix, long validDurationInSeconds) {
+		CreateKeyStateMachine machine = new CreateKeyStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.KeyName = keyName;
+		machine.Capabilities = capabilities;
+		machine.BucketId = bucket;
+		machine.AllowedPrefix = allowedPrefix;
+		machine.ValidDurationInSeconds = validDurationInSeconds;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> GetUploadUrlAsync(String name, String type) {
+		CreateBucketStateMachine machine = new CreateBucketStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.BucketName = name;
+		machine.BucketType = type;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task DeleteFileAsync(String keyId) {
+		DeleteKeyOperation machine = new DeleteKeyOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.KeyId = keyId;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task HideFileAsync(String id) {
+		DeleteBucketOperation machine = new DeleteBucketOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.BucketId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task GetFileInfoAsync(String bucket, String name) {
+		DeleteAllFileVersionsOperation machine = new DeleteAllFileVersionsOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.BucketId = bucket;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task CancelLargeFileAsync(String id) {
+		DeleteFileVersionOperation machine = new DeleteFileVersionOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.FileId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task CopyFileAsync(String bucket, String name) {
+		DownloadFileByNameOperation machine = new DownloadFileByNameOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.BucketName = bucket;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task ListPartsAsync(String id) {
+		DownloadFileByIdOperation machine = new DownloadFileByIdOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.FileId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task FinishLargeFileAsync(String id) {
+		FindBucketOperation machine = new FindBucketOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.BucketId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> GetDownloadUrlAsync(String allowedBucketId, String allowedPrefix, int validityDuration) {
+		GetDownloadAuthorizationOperation machine = new GetDownloadAuthorizationOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.AllowedBucketId = allowedBucketId;
+		machine.AllowedPrefix = allowedPrefix;
+		machine.ValidityDuration = validityDuration;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task DownloadByNameAsync(String id) {
+		GetFileInfoOperation machine = new GetFileInfoOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.FileId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> GetAuthTokenAsync(String bucket, String name) {
+		HideFileOperation machine = new HideFileOperation();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.BucketId = bucket;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task ListBucketsAsync() {
+		ListKeysState machine = new ListKeysState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task UpdateBucketAsync() {
+		ListBucketsState machine = new ListBucketsState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task GetPartUploadUrlAsync(String id) {
+		LookupBucketState machine = new LookupBucketState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.bucketId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task ReadStreamAsync(String id) {
+		LookupBucketPageState machine = new LookupBucketPageState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.bucketId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task SendRequestAsync(String id) {
+		LookupBucketListState machine = new LookupBucketListState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.bucketId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task UploadSmallFileAsync(String id) {
+		UploadPartState machine = new UploadPartState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.multipartFileId = id;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task UploadChunkAsync(String methodName, String operation, String authToken) {
+		SendRequestState machine = new SendRequestState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.httpMethodName = methodName;
+		machine.operation = operation;
+		machine.authToken = authToken;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> ComputeSha1Async(String bucket, String name) {
+		StartLargeFileState machine = new StartLargeFileState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Client = this;
+		machine.bucketId = bucket;
+		machine.fileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task StreamUploadAsync(String id, String type, bool includeBucketInfo) {
+		UpdateBucketState machine = new UpdateBucketState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.bucketId = id;
+		machine.bucketType = type;
+		machine.includeBucketInfo = includeBucketInfo;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task<string> ResolveUrlAsync(String bucket, String name) {
+		GetFileIdState machine = new GetFileIdState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Owner = this;
+		machine.BucketId = bucket;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	public System.Threading.Tasks.Task ReadPartAsync(String id, int partNumber) {
+		UploadPartState2 machine = new UploadPartState2();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.MultipartFileId = id;
+		machine.PartNumber = partNumber;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task RetryRequestAsync(String name, bool forceSend) {
+		SendFileInfoState machine = new SendFileInfoState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.FileName = name;
+		machine.ForceSend = forceSend;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task WaitForCompletionAsync() {
+		WaitForAuthState machine = new WaitForAuthState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	/// <summary>
+	/// Writes into url, in this order: apiUrl, "/b2api/", the fixed version "v2", '/' and
+	/// operation. The caller's buffer receives the result, so no new buffer is made per request.
+	/// </summary>
+	private void BuildApiUrl(String operation, TextBuffer2 url) {
+		url.S(apiUrl.K());
+		url.v("/b2api/");
+		url.v("v2");
+		url.r('/');
+		url.v(operation);
+	}
+	private System.Threading.Tasks.Task ValidateUploadAsync(String bucket, String name) {
+		SetRangeState machine = new SetRangeState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.BucketId = bucket;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	/// <summary>
+	/// Returns Task&lt;bool&gt;, unlike the other private entries, which return Task or
+	/// Task&lt;string&gt;.
+	/// </summary>
+	protected internal System.Threading.Tasks.Task<bool> TryAuthorizeAsync(string id, string name) {
+		FileExistsState machine = new FileExistsState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<bool>.Create();
+		machine.Owner = this;
+		machine.FileId = id;
+		machine.FileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	/// <summary>
+	/// The algorithm is fixed to "sha1". The bufferedData field is passed along with the caller's
+	/// data buffer, and both trailing flags are false.
+	/// </summary>
+	private void ComputeHashInto(String filePath, ByteBuffer2 data, TextBuffer2 result) {
+		ComputeFileHash("sha1", filePath, data, bufferedData, false, false, result);
+	}
+	private System.Threading.Tasks.Task WriteChunkAsync(String id, UploadEvents requestBody) {
+		GetFileInfoState machine = new GetFileInfoState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.FileId = id;
+		machine.RequestBody = requestBody;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task SendPartAsync(int listMode, String bucket) {
+		ListFileNamesState machine = new ListFileNamesState();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.ListMode = listMode;
+		machine.BucketId = bucket;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task ReadResponseAsync(string secondBucket, string bucket, StringList2 fileIds) {
+		ListFileVersionsStateMachine machine = new ListFileVersionsStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.BucketId2 = secondBucket;
+		machine.BucketId = bucket;
+		machine.FileIds = fileIds;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task ProcessPartAsync(string id, int maxPartCount, bool includeStart, ObjectList2 parts, TextBuffer2 startPartNumber) {
+		ListPartsStateMachine machine = new ListPartsStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.FileId = id;
+		machine.MaxPartCount = maxPartCount;
+		machine.IncludeStart = includeStart;
+		machine.Parts = parts;
+		machine.StartPartNumber = startPartNumber;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task FlushBuffersAsync() {
+		AuthorizeAccountStateMachine machine = new AuthorizeAccountStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task CloseStreamAsync() {
+		ListKeysStateMachine machine = new ListKeysStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task SetUploadFlagsAsync(bool includeBucketInfo, bool filterByType) {
+		ListBucketsStateMachine machine = new ListBucketsStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.IncludeBucketInfo = includeBucketInfo;
+		machine.FilterByType = filterByType;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task ResetUploadAsync() {
+		ListFilesStateMachine machine = new ListFilesStateMachine();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Client = this;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task WriteStreamAsync(String json, UploadEvents handler) {
+		FileInfoReader machine = new FileInfoReader();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.Json = json;
+		machine.Handler = handler;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	/// <summary>
+	/// shouldFire is decided once, before the loop, from eventTarget.
+	/// </summary>
+	private void AddMetadataList(String path, String eventTarget, String eventContext, ObjectList2 entries) {
+		bool shouldFire = base.W(eventTarget) > 0;
+		base.v(path);
+		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
+		// from 1 to count inclusive, and a count of 0 runs no passes.
+		for (int count = base.C(), index = 1; !(index > count); index++) {
+			// X(path, index) comes first in each pass. The entry and the event both use q() and
+			// I() as read after that call.
+			this.X(path, index);
+			// A null entries list only skips collecting; events still fire when shouldFire is
+			// true.
+			if (entries != null) {
+				FileInfoEntry2 entry = new FileInfoEntry2();
+				entry.J(this.q());
+				entry.p(this.I());
+				entries.Add(entry);
+			}
+			if (shouldFire) {
+				// The event gets the same two values as the collected entry for this index.
+				FireMetadataList(eventTarget,eventContext,this.q(),this.I());
+			}
+		}
+	}
+	private System.Threading.Tasks.Task ProcessListAsync(bool isFirstPage, ObjectList2 parts) {
+		PartListLoader machine = new PartListLoader();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.IsFirstPage = isFirstPage;
+		machine.PartList = parts;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task BuildRequestAsync(String id, bool isPartUpload, TextBuffer2 urlRequest, TextBuffer2 tokenRequest) {
+		UploadUrlFetcher machine = new UploadUrlFetcher();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.BucketOrFileId = id;
+		machine.IsPartUpload = isPartUpload;
+		machine.UrlRequest = urlRequest;
+		machine.TokenRequest = tokenRequest;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task<string> ReadRangeAsync(string remoteName, string type, long offset) {
+		LargeFileUploader machine = new LargeFileUploader();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+		machine.Owner = this;
+		machine.remoteName = remoteName;
+		// partOffset is the only long input among the upload entries. It carries the position
+		// within the source, which can go past int range for large files.
+		machine.contentType = type;
+		machine.partOffset = offset;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task SendChunkAsync(string name, string type, bool preserveTimestamp) {
+		SmallFileUploader machine = new SmallFileUploader();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.fileName = name;
+		machine.contentType = type;
+		machine.preserveTimestamp = preserveTimestamp;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	protected internal override System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 options, long offset) {
+		UploadRetrier machine = new UploadRetrier();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.Options = options;
+		// The offset is passed to the machine unchanged as a long, so positions past int range
+		// reach it intact.
+		machine.Offset = offset;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+	private System.Threading.Tasks.Task WriteBytesAsync(ByteBuffer2 options, String name) {
+		PartUploader machine = new PartUploader();
+		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+		machine.Owner = this;
+		machine.Options = options;
+		machine.fileName = name;
+		machine.State = -1;
+		machine.Builder.Start(ref machine);
+		return machine.Builder.Task;
+	}
+}
+}

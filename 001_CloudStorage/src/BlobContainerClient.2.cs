@@ -1,0 +1,603 @@
+using System;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent, ICertificateHolder, ICloudClient
+{
+  public void FireBlobList(string blob, string accessTier, int archiveStatus, string contentMD5, long contentLength, string metadata, string eTag, string lastModified, string deletedTime, bool deleted, bool deletedGA, int retentionDaysLeft)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FireBlobList(blob, accessTier, archiveStatus, contentMD5, contentLength, metadata, eTag, lastModified, deletedTime, deleted, deletedGA, retentionDaysLeft);
+    }
+
+  }
+
+  public void FireBlockList(string blockName, int blockValid, int blockSize)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FireBlockList(blockName, blockValid, blockSize);
+    }
+
+  }
+
+  public void FireContainerList(string container, string contentMD5, string lastModified, bool hasMD, int duration)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FireContainerList(container, contentMD5, lastModified, hasMD, duration);
+    }
+  }
+
+  public override void FireFragmentComplete(int transfered, int total, bool[] aborted)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FireFragmentComplete(transfered, total, aborted);
+    }
+  }
+  public void FireMetadataList(string metadataName, string metadataValue, string visibility, string ifMatch, string ifNoneMatch)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FireMetadataList(metadataName, metadataValue, visibility, ifMatch, ifNoneMatch);
+    }
+  }
+
+  public void FirePrefixList(string prefix)
+  {
+    if (fallbackClient != null) {
+      fallbackClient.FirePrefixList(prefix);
+    }
+  }
+
+  /// <summary>
+  /// Rebuilds pageRanges from the /PageList elements of the current response.
+  /// </summary>
+  private void LoadPageRanges()
+  {
+    // Clearing first keeps ranges from an earlier response out of the list.
+    pageRanges.Clear();
+
+    base.U("/PageList");
+    // Element positions are one-based here, so i runs from 1 to the element count j inclusive.
+    for (int j = base.C(), i = 1; i <= j; i++) {
+      ByteRange pr = new ByteRange();
+      H("/PageList", i);
+      // A range is marked cleared only when its element name compares equal to "ClearRange".
+      pr.W(((CharsetHolder)this).C("ClearRange", base.q()) == 0);
+
+      U("/PageList", i, "/Start");
+      pr.l(base.Z());
+
+      U("/PageList", i, "/End");
+      pr.p(base.Z());
+      pageRanges.Add(pr);
+    }
+  }
+
+  protected internal override async Task CreateBlobAsync()
+  {
+    await base.ExecuteBaseAsync();
+
+    // Defaults are reset only after the base call completes. If it throws, the current settings
+    // are kept.
+    ResetDefaults();
+  }
+
+  /// <summary>
+  /// Handles property get and set by name. When request.a() is true it is a read and returns the
+  /// value. Otherwise it is a write and returns "". A name that matches no branch falls through to
+  /// the credentials object and then to the base class, so branch order decides which handler wins.
+  /// </summary>
+  protected internal override async Task<string> ExecuteRequestAsync(CommandRequest request)
+  {
+    if (request.H("APIVersion")) {
+      if (request.a()) {
+        return GetContainerName();
+      }
+      SetContainerName(request.U());
+      return "";
+    }
+    // Read-only properties match only on reads. A write to one of them is not rejected here; it
+    // falls through to the later handlers.
+    if (request.H("AppendedBlockCount") && request.a()) {
+      return lastOffset.ToString();
+    }
+    if (request.H("AutoAddBlocks")) {
+      if (request.a()) {
+        return retryEnabled ? "True" : "False";
+      }
+      retryEnabled = request.T();
+      return "";
+    }
+    if (request.H("BlobAccessTier") && request.a()) {
+      int index = request.H();
+      // Blob indexes are zero-based, so valid values run from 0 to blobs.Count - 1. Anything else
+      // raises 605 before the list is touched.
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).C();
+    }
+    if (request.H("BlobAccessTierChanged") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).GetDescription();
+    }
+    if (request.H("BlobAccessTierInferred") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).IsActive() ? "True" : "False";
+    }
+    if (request.H("BlobArchiveStatus") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).GetAuthor();
+    }
+    // The index is checked before read and write are told apart, so setting this value also needs
+    // an existing blob index.
+    if (request.H("BlobCacheControl")) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      RequestContext blob = (RequestContext)blobs[index];
+      if (request.a()) {
+        return blob.GetCategory();
+      }
+      blob.SetCategory(request.U());
+      return "";
+    }
+    if (request.H("BlobContentLanguage")) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      RequestContext blob = (RequestContext)blobs[index];
+      if (request.a()) {
+        return blob.GetLocale();
+      }
+      blob.SetLocale(request.U());
+      return "";
+    }
+    if (request.H("BlobRetentionDaysLeft") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).GetIndex().ToString();
+    }
+    if (request.H("BlobSoftDeleteTime") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
+      return ((RequestContext)blobs[index]).GetSuffix();
+    }
+    if (request.H("BlockListStringSeparator")) {
+      if (request.a()) {
+        return blockListSeparator.K();
+      }
+      blockListSeparator.S(request.U());
+      return "";
+    }
+    if (request.H("CopyId") && request.a()) {
+      return copyId.K();
+    }
+    if (request.H("CopyProgress") && request.a()) {
+      return copyProgress.K();
+    }
+    if (request.H("CopyStatus") && request.a()) {
+      return copyStatus.K();
+    }
+    if (request.H("CopySourceURL")) {
+      if (request.a()) {
+        return EncryptionIvBuffer.K();
+      }
+      EncryptionIvBuffer.S(request.U());
+      return "";
+    }
+    if (request.H("CopyStatusDesc") && request.a()) {
+      return copyStatusDescription.K();
+    }
+    if (request.H("EncodeBlockIds")) {
+      if (request.a()) {
+        return readOnlyMode ? "True" : "False";
+      }
+      readOnlyMode = request.T();
+      return "";
+    }
+    if (request.H("Endpoint")) {
+      if (request.a()) {
+        return GetEndpointSuffix();
+      }
+      SetEndpointSuffix(request.U());
+      return "";
+    }
+    if (request.H("IfMatch")) {
+      if (request.a()) {
+        return ifMatch.K();
+      }
+      ifMatch.S(request.U());
+      return "";
+    }
+    if (request.H("IncludeSnapshots")) {
+      if (request.a()) {
+        return sharedKeyAuth ? "True" : "False";
+      }
+      sharedKeyAuth = request.T();
+      return "";
+    }
+    if (request.H("IncludeSoftDeleted")) {
+      if (request.a()) {
+        return allowAnonymous ? "True" : "False";
+      }
+      allowAnonymous = request.T();
+      return "";
+    }
+    if (request.H("IncludeUncommittedBlobs")) {
+      if (request.a()) {
+        return writeThrough ? "True" : "False";
+      }
+      writeThrough = request.T();
+      return "";
+    }
+    if (request.H("LastStringToSign") && request.a()) {
+      return requestSigner.r();
+    }
+    if (request.H("LeaseBreakPeriod") && request.a()) {
+      return resultCount.ToString();
+    }
+    if (request.H("ListWithMetadata")) {
+      if (request.a()) {
+        return includeDeleted ? "True" : "False";
+      }
+      includeDeleted = request.T();
+      return "";
+    }
+    if (request.H("MaxResults")) {
+      if (request.a()) {
+        return GetMaxResults().ToString();
+      }
+      ValidateMaxResults(request.J());
+      return "";
+    }
+    if (request.H("PageRangeCleared") && request.a()) {
+      int index = request.H();
+      if (index < 0 || index >= pageRanges.Count) throw new ApiException(605, "Invalid index.");
+      return ((ByteRange)pageRanges[index]).e() ? "True" : "False";
+    }
+    if (request.H("Prefix") && request.a()) {
+      int index = request.H();
+      // Prefix indexes are bounded by prefixes.U(), not by a Count property.
+      if (index < 0 || index >= prefixes.U()) throw new ApiException(605, "Invalid index.");
+      return prefixes.U(index);
+    }
+    if (request.H("PrefixCount") && request.a()) {
+      return prefixes.U().ToString();
+    }
+    if (request.H("PreviousSnapshot")) {
+      if (request.a()) {
+        return continuationToken.K();
+      }
+      continuationToken.S(request.U());
+      return "";
+    }
+    if (request.H("SendMetadata")) {
+      if (request.a()) {
+        return copyOverwrite ? "True" : "False";
+      }
+      copyOverwrite = request.T();
+      return "";
+    }
+    if (request.H("SendMetadataOnCopy")) {
+      if (request.a()) {
+        return deleteSnapshots ? "True" : "False";
+      }
+      deleteSnapshots = request.T();
+      return "";
+    }
+    if (request.H("SendMetadataOnPutBlockList")) {
+      if (request.a()) {
+        return allowBlobOverwrite ? "True" : "False";
+      }
+      allowBlobOverwrite = request.T();
+      return "";
+    }
+    if (request.H("SendMetadataOnSnapshot")) {
+      if (request.a()) {
+        return isSnapshot ? "True" : "False";
+      }
+      isSnapshot = request.T();
+      return "";
+    }
+    if (request.H("SharedAccessSignature")) {
+      if (request.a()) {
+        return etagCondition.K();
+      }
+      etagCondition.S(request.U());
+      return "";
+    }
+    if (request.H("SimpleUploadLimit")) {
+      if (request.a()) {
+        return GetSimpleUploadLimit().ToString();
+      }
+      SetSimpleUploadLimit(request.K());
+      return "";
+    }
+    if (request.H("StorePrefixList")) {
+      if (request.a()) {
+        return GetUseSharedAccess() ? "True" : "False";
+      }
+      SetUseSharedAccess(request.T());
+      return "";
+    }
+    if (request.H("DateFormat")) {
+      if (request.a()) {
+        return dateFormat.K();
+      }
+      dateFormat.S(request.U());
+      return "";
+    }
+    // Credential properties are answered by the credentials object and never reach the base class.
+    if (credentials != null && credentials.r(request)) {
+      return await credentials.p(request);
+    }
+    // A LogLevel write goes to the credentials object and then also continues to the base class,
+    // so both receive it.
+    if (request.H("LogLevel") && !request.a()) {
+      await credentials.p(request);
+    }
+    return await base.ExecuteBaseRequestAsync(request);
+  }
+
+  /// <summary>
+  /// All arguments are checked before any header is added, so a rejected call leaves no partial
+  /// query on the request.
+  /// </summary>
+  public async Task AbortCopyAsync(string destBlob, string copyId)
+  {
+    EnsureContainerSet();
+    ThrowIfEmpty(destBlob, "DestBlob must be specified when calling this method.", true);
+    CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
+
+    TextBuffer2 uri = new TextBuffer2();
+    BuildBlobUri(blobPath.K(), destBlob, uri);
+
+    AddHeader("comp", "copy");
+    AddHeader("copyid", copyId);
+    ((TransferBase)this).AddRequestHeader("x-ms-copy-action", "abort");
+    // The lease header is sent only when a lease id is set.
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", snapshotId.K());
+
+    await ((TransferBase)this).SendCommandAsync(uri.K(), 5, "");
+  }
+
+  public async Task AddBlockListEntryAsync(string id, int blockListType)
+  {
+    CheckNotEmpty(id, "Id must be specified when calling this method.");
+    // Only 0, 1 and 2 are accepted, and anything else raises 202. Entries are appended in call
+    // order and duplicates are kept.
+    if (blockListType < 0 || blockListType > 2)
+      throw new ApiException(202, "BlockListType must be 0, 1, or 2.");
+
+    ServiceFault entry = new ServiceFault();
+    entry.SetMessage(id);
+    entry.SetCode(blockListType);
+    blockList.Add(entry);
+  }
+
+  public async Task AddBlockEntryAsync(string name, string value)
+  {
+    HeaderEntry entry = new HeaderEntry();
+    entry.K(name);
+    entry.r(value);
+    signedIdentifiers.Add(entry);
+  }
+
+  public async Task SetParamsAsync(string name, string value)
+  {
+    // Stored values are later copied into the query by SendParameters.
+    SetHeaderIn(rangeHeaders, name, value, false);
+  }
+
+  public async Task AppendBlockAsync(string blobName)
+  {
+    EnsureContainerSet();
+    ThrowIfEmpty(blobName, "AppendBlob must be specified when calling this method.", true);
+
+    TextBuffer2 uri = new TextBuffer2();
+    BuildBlobUri(blobPath.K(), blobName, uri);
+
+    AddHeader("comp", "appendblock");
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", snapshotId.K());
+    AddRequestHeaderIfNotEmpty("If-Match", ifMatch.K());
+
+    await ExecuteRequestAsync(uri.K(), false);
+  }
+
+  public async Task RefreshCredentialsAsync()
+  {
+    await credentials.v(true);
+    base.GB(credentials.M());
+  }
+
+  private void EnsureContainerSet()
+  {
+    // An empty container path raises 604. Every blob operation here depends on it.
+    if (blobPath.W() == 0)
+      throw new ApiException(604, "The Container property must be set before calling this method.");
+  }
+
+  private void SendParameters(bool skipExisting)
+  {
+    for (int index = 0; index < rangeHeaders.Count; index++) {
+      QueryParam param = (QueryParam)rangeHeaders[index];
+      // With skipExisting, a name already in AdditionalHeaders keeps its value, so an explicitly
+      // added parameter wins over a stored one.
+      if (!(skipExisting && ContainsHeader(AdditionalHeaders, param.x()))) {
+        AddHeader(param.x(), param.I());
+      }
+    }
+  }
+
+  /// <summary>
+  /// Appends the shared access signature to url, if one is set.
+  /// </summary>
+  private void AppendSasQuery(TextBuffer2 url)
+  {
+    if (base.W(this.GetEtagCondition()) > 0) {
+      TextBuffer2 signature = new TextBuffer2();
+      signature.S(this.GetEtagCondition());
+      int pos = signature.eM('?');
+      // A signature that contains '?' is cut at the character after it, so only its query part is
+      // appended.
+      if (pos > -1) {
+        signature.C(pos + 1);
+      }
+
+      pos = url.eM('?');
+      // The url gets '?' if it has no query yet, and '&' otherwise. For example, "/c/b" becomes
+      // "/c/b?sv=..." and "/c/b?comp=copy" becomes "/c/b?comp=copy&sv=...".
+      url.v(pos == -1 ? "?" : "&");
+      url.v(signature.K());
+    }
+  }
+
+  /// <summary>
+  /// Moves any query pairs in url into AdditionalHeaders, then rebuilds the whole query from that
+  /// list.
+  /// </summary>
+  private void BuildQueryString(string url, TextBuffer2 result)
+  {
+    result.S(url);
+    result.I();
+
+    int queryStart = result.eM('?');
+    if (queryStart > -1) {
+      StringList2 pairs = new StringList2();
+      ParseValues(result.ek(queryStart + 1), "&", pairs);
+      // The query is cut from result before the rebuild, so no second '?' is written.
+      result.n(0, queryStart);
+
+      TextBuffer2 name = new TextBuffer2();
+      TextBuffer2 value = new TextBuffer2();
+      for (int index = 0; index < pairs.U(); index++) {
+        name.S(pairs.U(index));
+        int eq = name.eM('=');
+        // A pair with no '=' or nothing after it is added with an empty value.
+        if (eq < 0 || eq >= name.W() - 1) {
+          value.D();
+        } else if (eq > 0) {
+          value.S(name.ek(eq + 1));
+          value.T();
+          name.n(0, eq);
+        } else {
+          // A pair whose name is empty, such as "=x", is dropped.
+          continue;
+        }
+        AddHeader(name.K(), value.K());
+      }
+    }
+
+    for (int index = 0; index < AdditionalHeaders.Count; index++) {
+      QueryParam param = (QueryParam)AdditionalHeaders[index];
+      // The first parameter opens the query with '?', and the rest are joined with '&'.
+      result.r(index > 0 ? '&' : '?');
+      result.eO(param.x());
+      result.r('=');
+      result.eO(param.I());
+    }
+  }
+
+  /// <summary>
+  /// Splits the delimiter text on CRLF into headers. A line holding ':' starts a new header. A line
+  /// without one is joined to the previous header with a space, and lines before the first header
+  /// are dropped.
+  /// </summary>
+  private void ParseResponseHeaders()
+  {
+    TextBuffer2 line = new TextBuffer2();
+    ((TransferBase)this).AddRequestHeader("x-ms-version", apiVersion.K());
+
+    HeaderParser2 parser = new HeaderParser2();
+    Header header = null;
+    parser.C(delimiter.K(), "\r\n");
+    parser.M(true);
+    while (parser.o()) {
+      line.S(parser.e());
+      int colon = line.eM(':');
+      if (colon >= 0) {
+        header = new Header();
+        header.C(line.K(), colon);
+        line.eX(colon + 1);
+        line.x();
+        header.e(line.K());
+        ico.Add(header);
+      } else if (header != null) {
+        line.x();
+        header.l(" ");
+        header.l(line.K());
+      }
+    }
+  }
+
+  private void SignAndSend(int cod, string cne)
+  {
+    // The signing value is chosen in this order: a set copySource, then a value from the
+    // credentials object, then a shared-key signature built from the method, the headers and the
+    // account key.
+    if (copySource.W() == 0) {
+      if (base.W(credentials.M()) > 0) {
+        base.GB(credentials.M());
+      } else {
+        TextBuffer2 cns = new TextBuffer2();
+        TextBuffer2 cnf = new TextBuffer2();
+        this.WriteHttpMethod(cod, cns);
+        requestSigner.R(accountHost.K(), accountKey.K());
+        requestSigner.W(cns.K(), cne, AdditionalHeaders, ico, cnf);
+        base.GB(cnf.K());
+      }
+    } else {
+      base.GB(copySource.K());
+    }
+  }
+
+  private void WriteMetadataHeaders()
+  {
+    TextBuffer2 text = new TextBuffer2();
+    for (int index = 0; index < ico.Count; index++) {
+      QueryParam header = (QueryParam)ico[index];
+      text.v(header.x());
+      text.v(": ");
+      text.v(header.I());
+      text.v("\r\n");
+    }
+    base.ih(text.K());
+  }
+
+  protected internal override void ResetRequest()
+  {
+    base.ResetRequestState();
+
+    base.GB("");
+    base.LX("");
+    base.ih("");
+    base.GN("");
+  }
+
+  /// <summary>
+  /// A response without x-ms-error-code raises nothing.
+  /// </summary>
+  protected internal override void CheckServerError()
+  {
+    string errorCode = GetHeaderValue("x-ms-error-code");
+    if (!(base.W(errorCode) > 0))
+      return;
+
+    TextBuffer2 message = new TextBuffer2();
+    // A formatting failure is ignored, so the message may hold only part of the text.
+    try {
+      message.I("Server Error [%s]: ", new object[]{errorCode});
+      message.v(this.LO(te()));
+    } catch (Exception) {
+    }
+
+    // If nothing was written to the message, no exception is raised. An "AuthenticationFailed"
+    // message maps to 603, and every other error maps to 600.
+    if (message.W() > 0) {
+      if (message.eJ("AuthenticationFailed")) {
+        throw new ApiException(603, message.K());
+      }
+      throw new ApiException(600, message.K());
+    }
+  }
+}
+}

@@ -1,0 +1,513 @@
+namespace CloudStorage {
+  internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent, ICertificateHolder, ICloudClient {
+    /// <summary>
+    /// lastOffset, resultCount and maxResults start at -1 in ResetDefaults, and -1 is one of the
+    /// values ValidateMaxResults accepts.
+    /// </summary>
+    private long lastOffset;
+    private bool retryEnabled;
+    private bool readOnlyMode;
+    private bool sharedKeyAuth;
+    private bool allowAnonymous;
+    private bool writeThrough;
+    private int resultCount;
+    private bool includeDeleted;
+    private int maxResults;
+    private bool copyOverwrite;
+    private bool deleteSnapshots;
+    private bool allowBlobOverwrite;
+    private bool isSnapshot;
+    private long simpleUploadLimit;
+    private bool useSharedAccess;
+    private bool useHttps;
+    private SharedKeySigner requestSigner;
+    private OAuthAuthorizer credentials;
+    private ObjectList2 requestHeaders = new ObjectList2();
+    private ObjectList2 blobs = new ObjectList2();
+    private ObjectList2 blockList = new ObjectList2();
+    private ObjectList2 tags = new ObjectList2();
+    private ObjectList2 signedIdentifiers = new ObjectList2();
+    private ObjectList2 pageRanges = new ObjectList2();
+    private ObjectList2 rangeHeaders = new ObjectList2();
+    private TextBuffer2 accountKey = new TextBuffer2();
+    private TextBuffer2 accountHost = new TextBuffer2();
+    private TextBuffer2 apiVersion = new TextBuffer2();
+    private ByteBuffer2 contentBytes = new ByteBuffer2();
+    private TextBuffer2 contentType = new TextBuffer2();
+    private TextBuffer2 contentEncoding = new TextBuffer2();
+    private TextBuffer2 blockListSeparator = new TextBuffer2();
+    private TextBuffer2 blobPath = new TextBuffer2();
+    private TextBuffer2 sourceName = new TextBuffer2();
+    private TextBuffer2 copyId = new TextBuffer2();
+    private TextBuffer2 copyProgress = new TextBuffer2();
+    private TextBuffer2 resourceName = new TextBuffer2();
+    private TextBuffer2 copyStatus = new TextBuffer2();
+    private TextBuffer2 copyStatusDescription = new TextBuffer2();
+    private TextBuffer2 endpointSuffix = new TextBuffer2();
+    private TextBuffer2 ifMatch = new TextBuffer2();
+    private TextBuffer2 snapshotId = new TextBuffer2();
+    private TextBuffer2 dateFormat = new TextBuffer2();
+    private TextBuffer2 sourceUrl = new TextBuffer2();
+    private StringList2 valueList = new StringList2();
+    private TextBuffer2 continuationToken = new TextBuffer2();
+    private TextBuffer2 etagCondition = new TextBuffer2();
+    private TextBuffer2 destinationPath = new TextBuffer2();
+    private TextBuffer2 copySource = new TextBuffer2();
+    private TextBuffer2 delimiter = new TextBuffer2();
+    private IStorageComponent fallbackClient = null;
+    private TextBuffer2 leaseId = new TextBuffer2();
+    /// <summary>
+    /// credentials must be created before ResetDefaults runs, because ResetDefaults calls
+    /// credentials.g and would throw a NullReferenceException on a null field.
+    /// </summary>
+    public BlobContainerClient(object owner, object config) : base(owner, config) {
+      // fallbackClient stays null unless the owner implements IStorageComponent.
+      if (owner is IStorageComponent) fallbackClient = (IStorageComponent)owner;
+      requestSigner = new SharedKeySigner(config);
+      credentials = new OAuthAuthorizer(null, config, this);
+      credentials.g("", "", "");
+      ResetDefaults();
+    }
+    private void ResetDefaults() {
+      lastOffset = -1L;
+      retryEnabled = true;
+      readOnlyMode = true;
+      // 104857600 bytes is 100 MiB (100 * 1024 * 1024).
+      FragmentBufferSize = 104857600;
+      sharedKeyAuth = false;
+      allowAnonymous = false;
+      writeThrough = false;
+      resultCount = -1;
+      includeDeleted = false;
+      maxResults = -1;
+      valueList.Y();
+      DisableResume = true;
+      copyOverwrite = false;
+      deleteSnapshots = false;
+      allowBlobOverwrite = false;
+      isSnapshot = false;
+      // 268435456 bytes is 256 MiB, well inside the range SetSimpleUploadLimit allows.
+      simpleUploadLimit = 268435456L;
+      useSharedAccess = false;
+      this.useHttps = true;
+      accountKey.D();
+      requestHeaders.Clear();
+      accountHost.D();
+      apiVersion.S("2019-12-12");
+      this.blobs.Clear();
+      contentBytes.l();
+      contentType.D();
+      contentEncoding.D();
+      blockList.Clear();
+      // The comma is the separator ApplyBlockList splits on unless it is changed.
+      blockListSeparator.S(",");
+      blobPath.D();
+      this.tags.Clear();
+      sourceName.D();
+      copyId.D();
+      copyProgress.D();
+      resourceName.D();
+      copyStatus.D();
+      copyStatusDescription.D();
+      dateFormat.D();
+      endpointSuffix.S(".core.windows.net");
+      ifMatch.D();
+      snapshotId.D();
+      signedIdentifiers.Clear();
+      leaseId.D();
+      sourceUrl.D();
+      continuationToken.D();
+      pageRanges.Clear();
+      rangeHeaders.Clear();
+      etagCondition.D();
+      destinationPath.D();
+      copySource.D();
+      delimiter.D();
+      credentials.g("", "", "");
+    }
+    public string GetAccountName() {
+      return accountKey.K();
+    }
+    public void SetAccountName(string value) {
+      accountKey.S(value);
+    }
+    public ObjectList2 GetRequestHeaders() {
+      return requestHeaders;
+    }
+    public string GetAccountHost() {
+      return accountHost.K();
+    }
+    public void SetAccountHost(string value) {
+      accountHost.S(value);
+    }
+    public string GetContainerName() {
+      return apiVersion.K();
+    }
+    public void SetContainerName(string value) {
+      apiVersion.S(value);
+    }
+    public string GetCopySource() {
+      return copySource.K();
+    }
+    public void SetCopySource(string value) {
+      copySource.S(value);
+    }
+    public ObjectList2 GetMetadata() {
+      return this.blobs;
+    }
+    public byte[] GetContentBytes() {
+      return contentBytes.b();
+    }
+    public void SetContentBytes(byte[] value) {
+      contentBytes.I(value);
+    }
+    public string GetContentType() {
+      return contentType.K();
+    }
+    public void SetContentType(string value) {
+      contentType.S(value);
+    }
+    public string GetContentEncoding() {
+      return contentEncoding.K();
+    }
+    public void SetContentEncoding(string value) {
+      contentEncoding.S(value);
+    }
+    public ObjectList2 GetBlockList() {
+      return blockList;
+    }
+    public string GetBlobPath() {
+      return blobPath.K();
+    }
+    public void SetBlobPath(string value) {
+      blobPath.S(value);
+      blobPath.r("/", "");
+      blobPath.Y();
+    }
+    public ObjectList2 GetTags() {
+      return this.tags;
+    }
+    public string GetSourceName() {
+      return sourceName.K();
+    }
+    public void SetSourceName(string value) {
+      sourceName.S(value);
+    }
+    public string GetEndpointSuffix() {
+      return endpointSuffix.K();
+    }
+    public void SetEndpointSuffix(string value) {
+      endpointSuffix.S(value);
+      endpointSuffix.x();
+      if (endpointSuffix.W() == 0) {
+        endpointSuffix.S(".core.windows.net");
+      } else if (endpointSuffix.ee("/")) {
+        endpointSuffix.n(0, endpointSuffix.W() - 1);
+      }
+    }
+    public string GetSnapshotId() {
+      return snapshotId.K();
+    }
+    public void SetSnapshotId(string value) {
+      snapshotId.S(value);
+    }
+    private int GetMaxResults() {
+      return maxResults;
+    }
+    private void ValidateMaxResults(int value) {
+      // Accepts only -1 or 1 to 5000, so 0, -2 and 5001 all throw with code 202.
+      if (!(value == -1 || value >= 1) || value > 5000) throw new ApiException(202, "Valid values for MaxResults are -1 or 1-5000 (inclusive).");
+      maxResults = value;
+    }
+    public ObjectList2 GetSignedIdentifiers() {
+      return signedIdentifiers;
+    }
+    public string GetDelimiter() {
+      return delimiter.K();
+    }
+    public void SetDelimiter(string value) {
+      delimiter.S(value);
+    }
+    public ObjectList2 GetResponseHeaders() {
+      return pageRanges;
+    }
+    public string GetDestinationPath() {
+      return sourceUrl.K();
+    }
+    public void SetDestinationPath(string value) {
+      sourceUrl.S(value);
+    }
+    public ObjectList2 GetRangeHeaders() {
+      return rangeHeaders;
+    }
+    public string GetSasToken() {
+      return RangeHeader.K();
+    }
+    public void SetSasToken(string value) {
+      RangeHeader.S(value);
+    }
+    public string GetEtagCondition() {
+      return etagCondition.K();
+    }
+    public long GetSimpleUploadLimit() {
+      return simpleUploadLimit;
+    }
+    public void SetSimpleUploadLimit(long value) {
+      // The accepted range is -1 to 5368709120 bytes, which is 5 GiB (5 * 1024^3); anything below
+      // -1 or above that throws.
+      if (value < -1L || value > 5368709120L) throw new ApiException(202, "Invalid SimpleUploadLimit value.");
+      simpleUploadLimit = value;
+    }
+    public string GetDestinationName() {
+      return destinationPath.K();
+    }
+    public void SetDestinationName(string value) {
+      destinationPath.S(value);
+    }
+    public bool GetUseSharedAccess() {
+      return useSharedAccess;
+    }
+    public void SetUseSharedAccess(bool value) {
+      useSharedAccess = value;
+    }
+    public bool GetUseHttps() {
+      return this.useHttps;
+    }
+    public void SetUseHttps(bool value) {
+      this.useHttps = value;
+    }
+    public OAuthConfig GetRequestRunner() {
+      return credentials.H();
+    }
+    public void AddBlockToList(string id, int listType) {
+      this.CheckNotEmpty(id, "Id must be specified when calling this method.");
+      // listType 0, 1 and 2 are the values WriteBlockListType writes as Committed, Uncommitted and
+      // Latest.
+      if (listType < 0 || listType > 2) throw new ApiException(202, "BlockListType must be 0, 1, or 2.");
+      ServiceFault entry = new ServiceFault();
+      entry.SetMessage(id);
+      entry.SetCode(listType);
+      blockList.Add(entry);
+    }
+    private void WriteMetadataHeaders(ObjectList2 metadata) {
+      HeaderEntry item;
+      TextBuffer2 name = new TextBuffer2();
+      for (int index = 0; index < metadata.Count; index++) {
+        item = (HeaderEntry)metadata[index];
+        name.S(item.v());
+        if (!name.eQ("x-ms-meta-")) {
+          name.S("x-ms-meta-");
+          name.v(item.v());
+        }
+        ((TransferBase)this).AddRequestHeader(name.K(), item.D());
+      }
+    }
+    private void BuildBlobUri(string container, string blob, TextBuffer2 uri) {
+      if (accountHost.W() == 0) throw new ApiException(603, "Account must be set.");
+      // The host is built from scheme, account host, ".blob" and the endpoint suffix in that
+      // order, so the suffix has to carry its own leading dot, as the default ".core.windows.net"
+      // does.
+      uri.S(this.useHttps ? "https://" : "http://");
+      uri.v(accountHost.K());
+      uri.v(".blob");
+      uri.v(endpointSuffix.K());
+      uri.r('/');
+      // The blob name is only looked at inside the container branch, so a blob given without a
+      // container is left out of the address.
+      if (base.W(container) > 0) {
+        uri.v(container);
+        if (base.W(blob) > 0) {
+          uri.r('/');
+          SharedKeySigner.C(blob, uri);
+        }
+      }
+      this.AppendSasQuery(uri);
+    }
+    private void ApplyBlockList(string value) {
+      // An empty value returns before anything is cleared, so the current block list is kept.
+      if (base.W(value) == 0) return;
+      StringList2 items = new StringList2();
+      SplitValues(value, blockListSeparator.K(), items, false, false, true);
+      if (items.U() == 0) throw new ApiException(202, "Malformed block list string.");
+      // The list is cleared only once the split has produced items, but a bad item later in the
+      // loop throws after earlier items were already added.
+      blockList.Clear();
+      for (int index = 0; index < items.U(); index++) {
+        string item = items.U(index);
+        int listType;
+        // The prefix is checked before the length, so an item of just "C:" passes here and fails
+        // on the block Id check below.
+        if (l("C:", item, 2) == 0) listType = 0; else if (l("U:", item, 2) == 0) listType = 1; else if (l("L:", item, 2) == 0) listType = 2; else throw new ApiException(202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
+        if (!(base.W(item) > 2)) throw new ApiException(202, "Malformed block string; each item must include a block Id.");
+        // With the default separator, "C:abc,L:def" adds two blocks, of types 0 and 2.
+        this.AddBlockToList(StringUtil2.md(item, 2), listType);
+      }
+    }
+    private RequestContext FindMatchingHeader(string name) {
+      for (int index = 0; index < this.blobs.Count; index++) {
+        RequestContext entry = (RequestContext)this.blobs[index];
+        // Only entries with an empty prefix can match, and the first match is returned; null means
+        // none matched.
+        if (base.W(entry.GetPrefix()) == 0 && ((CharsetHolder)this).C(name, entry.GetTag()) == 0) return entry;
+      }
+      return null;
+    }
+    private string ResolveRelativeUri(string value, string format, TextBuffer2 targetFormat) {
+      // The value is returned unchanged when no target format is set, which is the state
+      // ResetDefaults leaves dateFormat in.
+      if (targetFormat.W() == 0 || value.Length == 0) return value; else {
+        PollEngine converter = new PollEngine(value, format);
+        return converter.n(targetFormat.K());
+      }
+    }
+    private int ParseBlobType(string value) {
+      // Any unrecognised or missing type maps to 0, which WriteBlobType writes back as BlockBlob.
+      if (((CharsetHolder)this).C(value, "AppendBlob") == 0) {
+        return 2;
+      } else if (((CharsetHolder)this).C(value, "PageBlob") == 0) {
+        return 1;
+      } else return 0;
+    }
+    private void WriteBlobType(int blobType, TextBuffer2 output) {
+      switch (blobType) {
+      case 2:
+        output.S("AppendBlob");
+        break;
+      case 1:
+        output.S("PageBlob");
+        break;
+      default:
+        output.S("BlockBlob");
+        break;
+      }
+    }
+    private void WriteBlockListType(int listType, bool forQuery, TextBuffer2 output) {
+      switch (listType) {
+      case 2:
+        // The query form differs from the list form; Latest is written as "all" in a query.
+        output.S(forQuery ? "all" : "Latest");
+        break;
+      case 1:
+        output.S(forQuery ? "uncommitted" : "Uncommitted");
+        break;
+      default:
+        output.S(forQuery ? "committed" : "Committed");
+        break;
+      }
+    }
+    private void WriteLeaseAction(int action, TextBuffer2 output) {
+      switch (action) {
+      case 4:
+        output.S("break");
+        break;
+      case 3:
+        output.S("release");
+        break;
+      case 2:
+        output.S("change");
+        break;
+      case 1:
+        output.S("renew");
+        break;
+      // Negative values and values above 4 also fall to acquire.
+      default:
+        output.S("acquire");
+        break;
+      }
+    }
+    private int ParseLeaseState(string value) {
+      // Any state not listed, including a missing header, maps to 0.
+      if (((CharsetHolder)this).C(value, "broken") == 0) return 4; else if (((CharsetHolder)this).C(value, "breaking") == 0) return 3; else if (((CharsetHolder)this).C(value, "expired") == 0) return 2; else if (((CharsetHolder)this).C(value, "leased") == 0) return 1; else return 0;
+    }
+    private int ParsePublicAccess(string value) {
+      // A missing or unknown access value maps to 0.
+      if (((CharsetHolder)this).C(value, "container") == 0) return 2; else if (((CharsetHolder)this).C(value, "blob") == 0) return 1; else return 0;
+    }
+    private void WriteIncrementOperation(int operation, TextBuffer2 output) {
+      switch (operation) {
+      case 3:
+        output.S("max");
+        break;
+      case 2:
+        output.S("update");
+        break;
+      case 1:
+        output.S("increment");
+        break;
+      // 0 and any value outside 1 to 3 take this branch instead of a named operation.
+      default:
+        output.D();
+        break;
+      }
+    }
+    private void ReadBlobProperties(string tag, string prefix, RequestContext properties) {
+      // Resetting first keeps values from a previously read blob out of this one.
+      properties.Reset();
+      properties.SetTitle(GetHeaderValue("x-ms-access-tier"));
+      properties.SetDescription(GetHeaderValue("x-ms-access-tier-change-time"));
+      properties.SetActive(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
+      properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
+      properties.SetCategory(GetHeaderValue("Cache-Control"));
+      // The endpoint comes from the client's current blob path, not from a response header.
+      properties.SetEndpoint(blobPath.K());
+      properties.SetVersion(GetHeaderValue("Content-Disposition"));
+      properties.SetSource(GetHeaderValue("Content-Encoding"));
+      properties.SetLocale(GetHeaderValue("Content-Language"));
+      properties.SetTimestamp(((CharsetHolder)this).n(GetHeaderValue("Content-Length")));
+      properties.SetToken(GetHeaderValue("Content-MD5"));
+      properties.SetCulture(GetHeaderValue("Content-Type"));
+      properties.SetSubject(GetHeaderValue("x-ms-creation-time"));
+      properties.SetNote(GetHeaderValue("ETag"));
+      properties.SetReady(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      properties.SetClosed(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      properties.SetRetries(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
+      // Last-Modified is read in the HTTP date form and only converted when dateFormat is set.
+      properties.SetAlias(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+      properties.SetTag(tag);
+      properties.SetPrefix(prefix);
+      properties.SetLevel(ParseBlobType(GetHeaderValue("x-ms-blob-type")));
+      // The sequence number is read only when the blob type parsed as 1, the value used for
+      // PageBlob.
+      if (properties.GetLevel() == 1) {
+        properties.SetOffset(((CharsetHolder)this).n(GetHeaderValue("x-ms-blob-sequence-number")));
+      }
+    }
+    private void ReadContainerProperties(string summary, ResponseDetails details) {
+      // Resetting first keeps values from a previously read container out of this one.
+      details.Reset();
+      details.SetBody(GetHeaderValue("ETag"));
+      details.SetEnabled(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
+      details.SetVisible(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
+      details.SetLocked(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      details.SetDirty(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      details.SetPriority(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
+      details.SetDetail(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+      details.SetSummary(summary);
+      details.SetWeight(ParsePublicAccess(GetHeaderValue("x-ms-blob-public-access")));
+    }
+    private void ReadCopyProperties() {
+      // All four copy fields are overwritten on every call, whether or not the response carries
+      // the headers.
+      copyId.S(GetHeaderValue("x-ms-copy-id"));
+      copyProgress.S(GetHeaderValue("x-ms-copy-progress"));
+      copyStatus.S(GetHeaderValue("x-ms-copy-status"));
+      copyStatusDescription.S(GetHeaderValue("x-ms-copy-status-description"));
+    }
+    private void ReadMetadataHeaders(ObjectList2 metadata) {
+      TextBuffer2 name = new TextBuffer2();
+      ObjectList2 headers = tw();
+      for (int index = 0; index < headers.Count; index++) {
+        MetadataEntry header = (MetadataEntry)headers[index];
+        name.S(header.J());
+        if (name.eQ("x-ms-meta-")) {
+          // 10 is the length of "x-ms-meta-", the prefix tested on the line above.
+          name.C(10);
+          HeaderEntry item = new HeaderEntry();
+          item.K(name.K());
+          item.r(header.p());
+          metadata.Add(item);
+        }
+      }
+    }
+  }
+}

@@ -1,0 +1,2307 @@
+using System;
+
+namespace CloudStorage {
+	internal class BlobStorage : StorageOperation, IBlobListener, IBlobSettings, IBlobEvents {
+		private long appendedBlockCount;
+		private bool autoAddBlocks;
+		private bool encodeBlockIds;
+		private bool includeSnapshots;
+		private bool includeSoftDeleted;
+		private bool includeUncommittedBlobs;
+		private int leaseBreakPeriod;
+		private bool listWithMetadata;
+		private int maxResults;
+		private bool sendMetadata;
+		private bool sendMetadataOnCopy;
+		private bool sendMetadataOnPutBlockList;
+		private bool sendMetadataOnSnapshot;
+		private long simpleUploadLimit;
+		private bool storePrefixList;
+		private bool useHttps;
+		private AuthSigner signer;
+		private OAuthClient2 oauth;
+		private ObjectList signedIdentifiers = new ObjectList();
+		private ObjectList blobs = new ObjectList();
+		private ObjectList blocks = new ObjectList();
+		private ObjectList containers = new ObjectList();
+		private ObjectList metadata = new ObjectList();
+		private ObjectList pageRanges = new ObjectList();
+		private ObjectList queryParameters = new ObjectList();
+		private TextBuffer accessKey = new TextBuffer();
+		private TextBuffer account = new TextBuffer();
+		private TextBuffer apiVersion = new TextBuffer();
+		private ByteBuffer blobData = new ByteBuffer();
+		private TextBuffer delimiter = new TextBuffer();
+		private TextBuffer blobMarker = new TextBuffer();
+		private TextBuffer blockListSeparator = new TextBuffer();
+		private TextBuffer container = new TextBuffer();
+		private TextBuffer containerMarker = new TextBuffer();
+		private TextBuffer copyId = new TextBuffer();
+		private TextBuffer copyProgress = new TextBuffer();
+		private TextBuffer copySourceUrl = new TextBuffer();
+		private TextBuffer copyStatus = new TextBuffer();
+		private TextBuffer copyStatusDesc = new TextBuffer();
+		private TextBuffer endpoint = new TextBuffer();
+		private TextBuffer ifMatch = new TextBuffer();
+		private TextBuffer leaseId = new TextBuffer();
+		private TextBuffer dateFormat = new TextBuffer();
+		private TextBuffer prefix = new TextBuffer();
+		private StringList prefixList = new StringList();
+		private TextBuffer previousSnapshot = new TextBuffer();
+		private TextBuffer sharedAccessSignature = new TextBuffer();
+		private TextBuffer snapshot = new TextBuffer();
+		private TextBuffer authorization = new TextBuffer();
+		private TextBuffer otherHeaders = new TextBuffer();
+		private IBlobListener listener = null;
+		private TextBuffer uploadBlobName = new TextBuffer();
+		public BlobStorage (object owner, object settings) : base(owner, settings) {
+			if (owner is IBlobListener) listener = (IBlobListener) owner;
+			signer = new AuthSigner (settings);
+			oauth = new OAuthClient2 (null, settings, this);
+			oauth.ConfigureParams ("", "", "");
+			this.InitializeFields ();
+		}
+
+		private void InitializeFields () {
+			// -1 means no committed block count has been read yet.
+			appendedBlockCount = -1L;
+			autoAddBlocks = true;
+			this.encodeBlockIds = true;
+			// 104857600 bytes (100 MiB).
+			base.E = 104857600;
+			includeSnapshots = false;
+			includeSoftDeleted = false;
+			includeUncommittedBlobs = false;
+			leaseBreakPeriod = -1;
+			listWithMetadata = false;
+			this.maxResults = -1;
+			this.prefixList.I ();
+			rde = true;
+			sendMetadata = false;
+			sendMetadataOnCopy = false;
+			sendMetadataOnPutBlockList = false;
+			sendMetadataOnSnapshot = false;
+			// Default switch-over point of 268435456 bytes (256 MiB).
+			simpleUploadLimit = 268435456L;
+			storePrefixList = false;
+			useHttps = true;
+			accessKey.n ();
+			signedIdentifiers.Clear ();
+			account.n ();
+			apiVersion.I ("2019-12-12");
+			blobs.Clear ();
+			blobData.q ();
+			delimiter.n ();
+			blobMarker.n ();
+			blocks.Clear ();
+			blockListSeparator.I (",");
+			container.n ();
+			containers.Clear ();
+			containerMarker.n ();
+			this.copyId.n ();
+			copyProgress.n ();
+			copySourceUrl.n ();
+			this.copyStatus.n ();
+			copyStatusDesc.n ();
+			dateFormat.n ();
+			endpoint.I (".core.windows.net");
+			ifMatch.n ();
+			leaseId.n ();
+			metadata.Clear ();
+			uploadBlobName.n ();
+			prefix.n ();
+			previousSnapshot.n ();
+			pageRanges.Clear ();
+			this.queryParameters.Clear ();
+			sharedAccessSignature.n ();
+			this.snapshot.n ();
+			authorization.n ();
+			this.otherHeaders.n ();
+			oauth.ConfigureParams ("", "", "");
+		}
+
+		public string GetAccessKey () {
+			return accessKey.M ();
+		}
+
+		public void SetAccessKey (string value) {
+			accessKey.I (value);
+		}
+
+		public ObjectList GetSignedIdentifiers () {
+			return signedIdentifiers;
+		}
+
+		public string GetAccount () {
+			return account.M ();
+		}
+
+		public void SetAccount (string value) {
+			account.I (value);
+		}
+
+		public string GetApiVersion () {
+			return apiVersion.M ();
+		}
+
+		public void SetApiVersion (string value) {
+			apiVersion.I (value);
+		}
+
+		public string GetAuthorization () {
+			return authorization.M ();
+		}
+
+		public void SetAuthorization (string value) {
+			authorization.I (value);
+		}
+
+		public ObjectList GetBlobs () {
+			return blobs;
+		}
+
+		public byte[] GetBlobData () {
+			return blobData.v ();
+		}
+
+		public void SetBlobData (byte[] value) {
+			blobData.C (value);
+		}
+
+		public string GetDelimiter () {
+			return delimiter.M ();
+		}
+
+		public void SetDelimiter (string value) {
+			delimiter.I (value);
+		}
+
+		public string GetBlobMarker () {
+			return blobMarker.M ();
+		}
+
+		public void SetBlobMarker (string value) {
+			blobMarker.I (value);
+		}
+
+		public ObjectList GetBlocks () {
+			return blocks;
+		}
+
+		public string GetContainer () {
+			return container.M ();
+		}
+
+		/// <summary>
+		/// Every "/" is removed from the container name.
+		/// </summary>
+		public void SetContainer (string value) {
+			container.I (value);
+			container.S ("/", "");
+			container.g ();
+		}
+
+		public ObjectList GetContainers () {
+			return containers;
+		}
+
+		public string GetContainerMarker () {
+			return containerMarker.M ();
+		}
+
+		public void SetContainerMarker (string value) {
+			containerMarker.I (value);
+		}
+
+		public string GetEndpoint () {
+			return endpoint.M ();
+		}
+
+		/// <summary>
+		/// The value is trimmed. Empty falls back to the default endpoint, and a trailing "/" is
+		/// removed, so ".core.windows.net/" becomes ".core.windows.net".
+		/// </summary>
+		public void SetEndpoint (string value) {
+			endpoint.I (value);
+			endpoint.l ();
+			if (endpoint.T () == 0) {
+				endpoint.I (".core.windows.net");
+			} else if (endpoint.ee ("/")) {
+				endpoint.T (0, endpoint.T () - 1);
+			}
+		}
+
+		public string GetLeaseId () {
+			return leaseId.M ();
+		}
+
+		public void SetLeaseId (string value) {
+			leaseId.I (value);
+		}
+
+		private int GetMaxResults () {
+			return this.maxResults;
+		}
+
+		private void SetMaxResults (int value) {
+			// Accepts -1 (no limit) or 1 to 5000. Zero and values above 5000 throw.
+			if (! (value == - 1 || value >= 1) || value > 5000) throw new ServiceException (202, "Valid values for MaxResults are -1 or 1-5000 (inclusive).");
+			this.maxResults = value;
+		}
+
+		public ObjectList GetMetadata () {
+			return metadata;
+		}
+
+		public string GetResponseHeaders () {
+			return this.otherHeaders.M ();
+		}
+
+		public void SetResponseHeaders (string value) {
+			this.otherHeaders.I (value);
+		}
+
+		public ObjectList GetPageRanges () {
+			return pageRanges;
+		}
+
+		public string GetPrefix () {
+			return prefix.M ();
+		}
+
+		public void SetPrefix (string value) {
+			prefix.I (value);
+		}
+
+		public ObjectList GetQueryParameters () {
+			return this.queryParameters;
+		}
+
+		public string GetRange () {
+			return R.M ();
+		}
+
+		public void SetRange (string value) {
+			R.I (value);
+		}
+
+		public string GetSharedAccessSignature () {
+			return sharedAccessSignature.M ();
+		}
+
+		public long GetSimpleUploadLimit () {
+			return simpleUploadLimit;
+		}
+
+		public void SetSimpleUploadLimit (long value) {
+			// Accepts -1 through 5368709120 (5 GB). At -1, block uploads are disabled.
+			if (value < - 1L || value > 5368709120L) throw new ServiceException (202, "Invalid SimpleUploadLimit value.");
+			simpleUploadLimit = value;
+		}
+
+		public string GetSnapshot () {
+			return this.snapshot.M ();
+		}
+
+		public void SetSnapshot (string value) {
+			this.snapshot.I (value);
+		}
+
+		public bool GetStorePrefixList () {
+			return storePrefixList;
+		}
+
+		public void SetStorePrefixList (bool value) {
+			storePrefixList = value;
+		}
+
+		public bool GetUseHttps () {
+			return useHttps;
+		}
+
+		public void SetUseHttps (bool value) {
+			useHttps = value;
+		}
+
+		public ClientProfile GetLogStream () {
+			return oauth.GetParameters ();
+		}
+
+		public override void Reset () {
+			base.Reset ();
+			this.InitializeFields ();
+		}
+
+		/// <summary>
+		/// Each name is checked in order and the first match wins. Names not matched here go to the
+		/// OAuth client, and after that to the base class.
+		/// </summary>
+		protected internal override string VX (ConfigLine setting) {
+			if (setting.l ("APIVersion")) {
+				if (setting.p ()) return GetApiVersion ();
+				SetApiVersion (setting.e ());
+			} else if (setting.l ("AppendedBlockCount") && setting.p ()) {
+				return appendedBlockCount.ToString () ?? "";
+			} else if (setting.l ("AutoAddBlocks")) {
+				if (setting.p ()) return autoAddBlocks ? "True" : "False";
+				autoAddBlocks = setting.g ();
+			} else if (setting.l ("BlobAccessTier") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).r ();
+			} else if (setting.l ("BlobAccessTierChanged") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).n ();
+			} else if (setting.l ("BlobAccessTierInferred") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).g () ? "True" : "False";
+			} else if (setting.l ("BlobArchiveStatus") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).U ();
+			} else if (setting.l ("BlobCacheControl")) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				BlobItem item = (BlobItem) blobs [index];
+				if (setting.p ()) return item.M ();
+				item.K (setting.e ());
+			} else if (setting.l ("BlobContentLanguage")) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				BlobItem item = (BlobItem) blobs [index];
+				if (setting.p ()) return item.Y ();
+				item.D (setting.e ());
+			} else if (setting.l ("BlobRetentionDaysLeft") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).LE ().ToString () ?? "";
+			} else if (setting.l ("BlobSoftDeleteTime") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((BlobItem) blobs [index]).LV ();
+			} else if (setting.l ("BlockListStringSeparator")) {
+				if (setting.p ()) return blockListSeparator.M ();
+				blockListSeparator.I (setting.e ());
+			} else if (setting.l ("CopyId") && setting.p ()) {
+				return this.copyId.M ();
+			} else if (setting.l ("CopyProgress") && setting.p ()) {
+				return copyProgress.M ();
+			} else if (setting.l ("CopyStatus") && setting.p ()) {
+				return this.copyStatus.M ();
+			} else if (setting.l ("CopySourceURL")) {
+				if (setting.p ()) return copySourceUrl.M ();
+				copySourceUrl.I (setting.e ());
+			} else if (setting.l ("CopyStatusDesc") && setting.p ()) {
+				return copyStatusDesc.M ();
+			} else if (setting.l ("EncodeBlockIds")) {
+				if (setting.p ()) return this.encodeBlockIds ? "True" : "False";
+				this.encodeBlockIds = setting.g ();
+			} else if (setting.l ("Endpoint")) {
+				if (setting.p ()) return GetEndpoint ();
+				this.SetEndpoint (setting.e ());
+			} else if (setting.l ("IfMatch")) {
+				if (setting.p ()) return ifMatch.M ();
+				ifMatch.I (setting.e ());
+			} else if (setting.l ("IncludeSnapshots")) {
+				if (setting.p ()) return includeSnapshots ? "True" : "False";
+				includeSnapshots = setting.g ();
+			} else if (setting.l ("IncludeSoftDeleted")) {
+				if (setting.p ()) return includeSoftDeleted ? "True" : "False";
+				includeSoftDeleted = setting.g ();
+			} else if (setting.l ("IncludeUncommittedBlobs")) {
+				if (setting.p ()) return includeUncommittedBlobs ? "True" : "False";
+				includeUncommittedBlobs = setting.g ();
+			} else if (setting.l ("LastStringToSign") && setting.p ()) {
+				return signer.n ();
+			} else if (setting.l ("LeaseBreakPeriod") && setting.p ()) {
+				return leaseBreakPeriod.ToString () ?? "";
+			} else if (setting.l ("ListWithMetadata")) {
+				if (setting.p ()) return listWithMetadata ? "True" : "False";
+				listWithMetadata = setting.g ();
+			} else if (setting.l ("MaxResults")) {
+				if (setting.p ()) return GetMaxResults ().ToString () ?? "";
+				this.SetMaxResults (setting.W ());
+			} else if (setting.l ("PageRangeCleared") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < pageRanges.Count)) throw new ServiceException (605, "Invalid index.");
+				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
+			} else if (setting.l ("Prefix") && setting.p ()) {
+				int index = setting.v ();
+				if (index < 0 || ! (index < this.prefixList.x ())) throw new ServiceException (605, "Invalid index.");
+				return this.prefixList.H (index);
+			} else if (setting.l ("PrefixCount") && setting.p ()) {
+				return this.prefixList.x ().ToString () ?? "";
+			} else if (setting.l ("PreviousSnapshot")) {
+				if (setting.p ()) return previousSnapshot.M ();
+				previousSnapshot.I (setting.e ());
+			} else if (setting.l ("SendMetadata")) {
+				if (setting.p ()) return sendMetadata ? "True" : "False";
+				sendMetadata = setting.g ();
+			} else if (setting.l ("SendMetadataOnCopy")) {
+				if (setting.p ()) return sendMetadataOnCopy ? "True" : "False";
+				sendMetadataOnCopy = setting.g ();
+			} else if (setting.l ("SendMetadataOnPutBlockList")) {
+				if (setting.p ()) return sendMetadataOnPutBlockList ? "True" : "False";
+				sendMetadataOnPutBlockList = setting.g ();
+			} else if (setting.l ("SendMetadataOnSnapshot")) {
+				if (setting.p ()) return sendMetadataOnSnapshot ? "True" : "False";
+				sendMetadataOnSnapshot = setting.g ();
+			} else if (setting.l ("SharedAccessSignature")) {
+				if (setting.p ()) return sharedAccessSignature.M ();
+				sharedAccessSignature.I (setting.e ());
+			} else if (setting.l ("SimpleUploadLimit")) {
+				if (setting.p ()) return GetSimpleUploadLimit ().ToString () ?? "";
+				this.SetSimpleUploadLimit (setting.a ());
+			} else if (setting.l ("StorePrefixList")) {
+				if (setting.p ()) return GetStorePrefixList () ? "True" : "False";
+				this.SetStorePrefixList (setting.g ());
+			} else if (setting.l ("DateFormat")) {
+				if (setting.p ()) return dateFormat.M ();
+				dateFormat.I (setting.e ());
+			} else if (oauth != null && oauth.IsUnknownProperty (setting)) {
+				return oauth.ProcessSetting (setting);
+			} else if (setting.l ("LogLevel")) {
+				if (setting.p ()) return base.VX (setting);
+				oauth.ProcessSetting (setting);
+				return base.VX (setting);
+			} else return base.VX (setting);
+			return "";
+		}
+
+		public void AbortCopyBlob (string destBlob, string copyIdValue) {
+			CheckContainer ();
+			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
+			JB (copyIdValue, "CopyId must be specified when calling this method.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), destBlob, url);
+			Jm ("comp", "copy");
+			Jm ("copyid", copyIdValue);
+			this.q ("x-ms-copy-action", "abort");
+			JY ("x-ms-lease-id", leaseId.M ());
+			a (url.M (), 5, "");
+		}
+
+		public void AddBlockToList (string id, int blockListType) {
+			JB (id, "Id must be specified when calling this method.");
+			if (blockListType < 0 || blockListType > 2) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
+			BlockEntry entry = new BlockEntry ();
+			entry.p (id);
+			entry.b (blockListType);
+			blocks.Add ((object) entry);
+		}
+
+		public void AddMetadata (string name, string value) {
+			MetadataEntry2 entry = new MetadataEntry2 ();
+			entry.v (name);
+			entry.e (value);
+			metadata.Add ((object) entry);
+		}
+
+		public void AddQueryParameter (string name, string value) {
+			this.Aj (this.queryParameters, name, value, false);
+		}
+
+		public void AppendBlock (string appendBlob) {
+			CheckContainer ();
+			this.Z (appendBlob, "AppendBlob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), appendBlob, url);
+			Jm ("comp", "appendblock");
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			UploadData (url.M (), false);
+		}
+
+		public void FlushLogs () {
+			oauth.FetchAccessToken (true);
+			base.Nj (oauth.GetAccessToken ());
+		}
+
+		/// <summary>
+		/// The cleared range is pageCount pages of 512 bytes. For example, offset 512 with 2 pages
+		/// gives bytes=512-1535.
+		/// </summary>
+		public void ClearPages (string pageBlob, long byteOffset, long pageCount) {
+			CheckContainer ();
+			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			if (byteOffset < 0 || byteOffset % 512 != 0) throw new ServiceException (202, "ByteOffset must be greater than or equal to 0, and a multiple of 512.");
+			if (pageCount < 1) throw new ServiceException (202, "PageCount must be greater than or equal to 1.");
+			TextBuffer url = new TextBuffer ();
+			long end = byteOffset + pageCount * 512 - 1;
+			this.BuildUrl (container.M (), pageBlob, url);
+			Jm ("comp", "page");
+			this.q ("x-ms-page-write", "clear");
+			rdf.K ("bytes=%lld-%lld", new object[] { byteOffset, end});
+			this.q ("x-ms-range", rdf.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+
+			a (url.M (), 5, "");
+		}
+
+		/// <summary>
+		/// Without CopySourceURL, the source is SrcBlob in Container (plus Snapshot when set). With
+		/// CopySourceURL, the source is that URL, and the destination container must come from
+		/// DestContainer or Container. Returns the copy Id only while the status is "pending";
+		/// otherwise it returns empty.
+		/// </summary>
+		public string StartCopyBlob (string srcBlob, string destBlob, string destContainer) {
+			if (copySourceUrl.T () == 0) {
+				CheckContainer ();
+				this.Z (srcBlob, "SrcBlob must be specified when calling this method.", true);
+			} else if (container.T () == 0 && ((StringUtil) this).I (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
+			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+
+			if (copySourceUrl.T () > 0) {
+				this.q ("x-ms-copy-source", copySourceUrl.M ());
+			} else {
+				// The source URL is always built with https, whatever UseHttps is set to. The
+				// setting is restored in finally, so a failure in BuildUrl cannot leave it
+				// changed.
+				bool oldUseHttps = useHttps;
+				useHttps = true;
+				try {
+					this.BuildUrl (container.M (), srcBlob, url);
+				} finally {
+					useHttps = oldUseHttps;
+				}
+				if (this.snapshot.T () > 0) {
+					url.v ("?snapshot=" );
+					url.eK (this.snapshot.M ());
+				}
+
+				this.q ("x-ms-copy-source", url.M ());
+			}
+
+			// DestContainer, when given, overrides the Container property for the destination
+			// only. The source still uses Container.
+			rdf.I (((StringUtil) this).I (destContainer) > 0 ? destContainer : container.M ());
+			rdf.g ();
+			this.BuildUrl (rdf.M (), destBlob, url);
+			JY ("x-ms-lease-id", leaseId.M ());
+			if (sendMetadataOnCopy) {
+				this.AddMetadataHeaders (metadata);
+			}
+			// Same overwrite rule as CreateBlob: without rcr, an existing destination makes the
+			// copy fail.
+			if (! rcr) {
+				this.q ("If-None-Match", "*");
+			} else {
+				JY ("If-Match", ifMatch.M ());
+			}
+
+			a (url.M (), 5, "");
+			ReadCopyHeaders ();
+			return this.copyStatus.Z ("pending") ? this.copyId.M () : "";
+		}
+
+		/// <summary>
+		/// blobType: 0 block, 1 page, 2 append. A page blob needs pageBlobSize to be a multiple of
+		/// 512, for example 1024 or 4096, but not 1000. Only block blobs carry data. They can
+		/// resume a partial upload, or switch to blocks above SimpleUploadLimit.
+		/// </summary>
+		public void CreateBlob (string blob, int blobType, long pageBlobSize) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			if (blobType < 0 || blobType > 2) throw new ServiceException (202, "BlobType must be 0, 1, or 2.");
+			if (blobType == 1 && (pageBlobSize < 0 || pageBlobSize % 512 != 0)) throw new ServiceException (202, "When creating a page blob, PageBlobSize must be greater than or equal to 0, and a multiple of 512.");
+			long dataSize = 0L;
+			if (blobType == 0) {
+				this.my ();
+				dataSize = eI (blobData);
+				// When SimpleUploadLimit is -1, block upload is disabled. Everything then goes in
+				// one request, so anything above 5368709120 bytes (5 GB) is refused before any
+				// request is made.
+				if (simpleUploadLimit == -1 && dataSize > 5368709120L) {
+					TextBuffer message = new TextBuffer ();
+					message.I ("When performing a direct upload,  upload data size cannot be greater than ");
+					message.W (5L);
+					message.v (" GB.");
+					throw new ServiceException (202, message.M ());
+				}
+
+				// If bytes were already sent in blocks by an earlier attempt, that upload resumes
+				// rather than restarting.
+				if (rct > 0) {
+					UploadInBlocks (blob, dataSize);
+					return;
+				}
+			}
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			BlobTypeToString (blobType, rdf);
+			this.q ("x-ms-blob-type", rdf.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			if (blobType == 1) {
+				base.Z ("x-ms-blob-content-length", pageBlobSize);
+			}
+
+			if (sendMetadata) {
+				this.AddMetadataHeaders (metadata);
+			}
+			// Without rcr, If-None-Match "*" makes the create fail when the blob already exists.
+			// With rcr, overwriting is allowed, conditioned on IfMatch when it is set.
+			if (! rcr) {
+				this.q ("If-None-Match", "*");
+			} else {
+				JY ("If-Match", ifMatch.M ());
+			}
+
+			if (blobType == 0) {
+				// Above the limit, for example 300 MB with the default 256 MB limit, the first
+				// request is sent without the data and the content then goes up in blocks. With a
+				// limit of -1, the direct path is always taken.
+				if (dataSize > simpleUploadLimit && ! (simpleUploadLimit == - 1)) {
+					a (url.M (), 5, "");
+					UploadInBlocks (blob, dataSize);
+				} else {
+					UploadData (url.M (), true);
+				}
+
+			} else {
+				a (url.M (), 5, "");
+			}
+
+		}
+
+		public void CreateContainer () {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			if (sendMetadata) {
+				this.AddMetadataHeaders (metadata);
+			}
+			a (url.M (), 5, "");
+		}
+
+		public string CreateSnapshot (string blob) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			Jm ("comp", "snapshot");
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			if (sendMetadataOnSnapshot) {
+				this.AddMetadataHeaders (metadata);
+			}
+
+			a (url.M (), 5, "");
+			return eO ("x-ms-snapshot");
+		}
+
+		/// <summary>
+		/// deleteAction: 0 deletes the blob only, 1 deletes only its snapshots, 2 deletes the blob
+		/// with its snapshots. When Snapshot is set, just that snapshot is deleted and deleteAction
+		/// is ignored.
+		/// </summary>
+		public void DeleteBlob (string blob, int deleteAction) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			if (this.snapshot.T () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			if (this.snapshot.T () > 0) {
+				Jm ("snapshot", this.snapshot.M ());
+			} else if (! (deleteAction < 1)) {
+				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
+			}
+
+			a (url.M (), 6, "");
+		}
+
+		public void DeleteContainer () {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			a (url.M (), 6, "");
+		}
+
+		public void DownloadBlob (string blob) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+			TextBuffer range = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			JV ("snapshot", this.snapshot.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			eG (range);
+			JY ("x-ms-range", range.M ());
+
+			try {
+				eJ (true);
+				eu (true);
+				this.AL (url.M (), 1, "", false);
+			} finally {
+				this.mA ();
+			}
+
+			this.W (blobData, true);
+		}
+
+		/// <summary>
+		/// Replaces Blobs and Metadata with this one blob's values and raises the list events for
+		/// it. The lease Id is not sent for a snapshot.
+		/// </summary>
+		public void FetchBlobProperties (string blob) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			JY ("If-Match", ifMatch.M ());
+			if (this.snapshot.T () == 0) {
+				JY ("x-ms-lease-id", leaseId.M ());
+			}
+			BlobItem item = new BlobItem ();
+			this.FetchBlobHeaders (blob, this.snapshot.M (), item);
+			ReadCopyHeaders ();
+			appendedBlockCount = o (eO ("x-ms-blob-committed-block-count"));
+			blobs.Clear ();
+			blobs.Add ((object) item);
+			metadata.Clear ();
+			this.ReadMetadataHeaders (metadata);
+			FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+			MetadataEntry2 entry = null;
+			for (int i = 0; i < metadata.Count; i ++) {
+				entry = (MetadataEntry2) metadata [i];
+				FireMetadataList (container.M (), item.Ln (), item.LU (), entry.v (), entry.e ());
+			}
+
+		}
+
+		public int GetContainerAccessPolicy () {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			Jm ("comp", "acl");
+			JY ("x-ms-lease-id", leaseId.M ());
+			a (url.M (), 1, "");
+			signedIdentifiers.Clear ();
+			ParseSignedIdentifiers ();
+			return this.ParsePublicAccess (eO ("x-ms-blob-public-access"));
+		}
+
+		public void FetchContainerProperties () {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			JY ("x-ms-lease-id", leaseId.M ());
+			a (url.M (), 3, "");
+			ContainerItem item = new ContainerItem ();
+			ReadContainerHeaders (container.M (), item);
+			containers.Clear ();
+			metadata.Clear ();
+			containers.Add ((object) item);
+			this.ReadMetadataHeaders (metadata);
+			FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
+			MetadataEntry2 entry = null;
+			for (int i = 0; i < metadata.Count; i ++) {
+				entry = (MetadataEntry2) metadata [i];
+				FireMetadataList (item.S (), "", "", entry.v (), entry.e ());
+			}
+
+		}
+
+		/// <summary>
+		/// Builds a signed URL for the container or blob. Permissions and ExpiryTime may be left
+		/// out only when a non-empty "si" query parameter refers to a stored policy. The signed
+		/// resource is "c" for a container, "b" for a blob and "bs" for a snapshot.
+		/// </summary>
+		public string CreateSharedAccessSignature (string blob, string permissions, string startTime, string expiryTime) {
+			CheckContainer ();
+			JB (account.M (), "The Account property must be set before calling this method.");
+			JB (accessKey.M (), "The AccessKey property must be set before calling this method.");
+			int identifierIndex = Jg (this.queryParameters, "si");
+			if (identifierIndex < 0 || ((StringUtil) this).I (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
+				JB (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+				JB (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+			}
+
+			rdf.n ();
+			try {
+				TextBuffer resource = new TextBuffer ();
+				Jm ("sv", apiVersion.M ());
+				JV ("sp", permissions);
+				JV ("st", startTime);
+				JV ("se", expiryTime);
+				if (((StringUtil) this).I (blob) > 0) {
+					if (this.snapshot.T () > 0) {
+						Jm ("snapshot", this.snapshot.M ());
+						Jm ("sr", "bs");
+					} else {
+						Jm ("sr", "b");
+					}
+				} else {
+					Jm ("sr", "c");
+				}
+
+				resource.I (container.M ());
+				if (((StringUtil) this).I (blob) > 0) {
+					resource.K ('/');
+					resource.v (blob);
+				}
+
+				// With true, custom parameters whose name already exists are skipped, so sv, sp,
+				// se and the others set above cannot be overridden before signing.
+				this.AddCustomQueryParameters (true);
+				signer.W (account.M (), accessKey.M ());
+				signer.AB ("blob", resource.M (), rda, rdf);
+				Jm ("sig", rdf.M ());
+				this.BuildUrl (container.M (), blob, resource);
+				BuildRequestUrl (resource.M (), rdf);
+			} finally {
+				// Reset runs even when signing fails, so the parameters added here do not carry
+				// into the next request.
+				ResetRequest ();
+			}
+
+			return rdf.M ();
+		}
+
+		public void ReservedOperation (string name, string value) {
+			throw new ServiceException (601, "This method is not implemented; it is reserved for future use.");
+		}
+
+		/// <summary>
+		/// leaseAction: 0 acquire, 1 renew, 2 change, 3 release, 4 break. An empty blob targets the
+		/// container itself. Duration is 15 to 60 seconds for acquire, 0 to 60 for break, or -1 in
+		/// either case.
+		/// </summary>
+		public void LeaseBlob (string blob, int leaseAction, string newLeaseId, int duration) {
+			if (leaseAction < 0 || leaseAction > 4) throw new ServiceException (202, "LeaseAction must be 0, 1, 2, 3, or 4.");
+			if (leaseAction >= 1 && leaseAction <= 3 && leaseId.T () == 0) throw new ServiceException (202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");
+			if (leaseAction == 2 && ((StringUtil) this).I (newLeaseId) == 0) throw new ServiceException (202, "When LeaseAction is 2, NewLeaseId must be specified.");
+			if (leaseAction == 0 && duration != - 1 && (duration < 15 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");
+			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			Jm ("comp", "lease");
+			LeaseActionToString (leaseAction, rdf);
+			this.q ("x-ms-lease-action", rdf.M ());
+			if (((StringUtil) this).I (blob) == 0) {
+				Jm ("restype", "container");
+			} else {
+				JY ("If-Match", ifMatch.M ());
+			}
+
+			if (leaseAction >= 1 && ! (leaseAction > 3)) {
+				this.q ("x-ms-lease-id", leaseId.M ());
+			}
+
+			if (leaseAction == 0 || leaseAction == 2) {
+				JY ("x-ms-proposed-lease-id", newLeaseId);
+			}
+
+			if (leaseAction == 0) {
+				this.S ("x-ms-lease-duration", duration);
+			}
+
+			if (leaseAction == 4 && ! (duration == - 1)) {
+				this.S ("x-ms-lease-break-period", duration);
+			}
+
+			a (url.M (), 5, "");
+			// After the call, LeaseId tracks the lease. Acquire and renew take the Id from the
+			// response, change takes newLeaseId, release clears it, and break leaves it unchanged.
+			if (! (leaseAction > 1)) {
+				leaseId.I (eO ("x-ms-lease-id"));
+			} else if (leaseAction == 2) {
+				leaseId.I (newLeaseId);
+			} else if (leaseAction == 3) {
+				leaseId.n ();
+			}
+
+			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
+			// action.
+			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (eO ("x-ms-lease-time")) : - 1;
+		}
+
+		/// <summary>
+		/// Pages with BlobMarker. If the base m flag is off, or this is the first page (empty
+		/// marker), Blobs is cleared; otherwise new items are appended. When the response has no
+		/// NextMarker, the marker is emptied, which signals the end.
+		/// </summary>
+		public void ListBlobs () {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			Jm ("comp", "list");
+			JV ("marker", blobMarker.M ());
+			JV ("prefix", prefix.M ());
+			JV ("delimiter", delimiter.M ());
+			U ((this.maxResults > 0), "maxresults", this.maxResults);
+			StringList include = new StringList ();
+			if (includeSoftDeleted) {
+				include.q ("deleted");
+			}
+			if (listWithMetadata) {
+				include.q ("metadata");
+			}
+			if (includeSnapshots) {
+				include.q ("snapshots");
+			}
+			if (includeUncommittedBlobs) {
+				include.q ("uncommittedblobs");
+			}
+
+			this.T (include, ",", rdf);
+			JV ("include", rdf.M ());
+			a (url.M (), 1, "");
+			if (! base.m || blobMarker.T () == 0) {
+				blobs.Clear ();
+			}
+			// The prefix list gathers across pages only when StorePrefixList is set and a marker
+			// is present. Otherwise it restarts on every call.
+			if (! storePrefixList || blobMarker.T () == 0) this.prefixList.I ();
+			ParseBlobList ();
+			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
+				blobMarker.n ();
+			}
+		}
+
+		/// <summary>
+		/// When Snapshot is set, the snapshot's list is read and blockListType is ignored.
+		/// </summary>
+		public void PutBlockList (string blockBlob, int blockListType) {
+			CheckContainer ();
+			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			if (this.snapshot.T () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blockBlob, url);
+			Jm ("comp", "blocklist");
+			JY ("x-ms-lease-id", leaseId.M ());
+			if (this.snapshot.T () > 0) {
+				Jm ("snapshot", this.snapshot.M ());
+			} else {
+				BlockListTypeToString (blockListType, true, rdf);
+				Jm ("blocklisttype", rdf.M ());
+			}
+
+			a (url.M (), 1, "");
+			ParseBlockList ();
+		}
+
+		public void ListContainers () {
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl ("", "", url);
+			Jm ("comp", "list");
+			JV ("marker", containerMarker.M ());
+			JV ("prefix", prefix.M ());
+			U ((this.maxResults > 0), "maxresults", this.maxResults);
+			e (listWithMetadata, "include", "metadata");
+			a (url.M (), 1, "");
+			// Same paging rule as ListBlobs, using ContainerMarker.
+			if (! base.m || containerMarker.T () == 0) {
+				containers.Clear ();
+			}
+
+			ParseContainerList ();
+			if (! x ("/EnumerationResults/NextMarker", containerMarker)) {
+				containerMarker.n ();
+			}
+
+		}
+
+		public void ListPageRanges (string pageBlob) {
+			CheckContainer ();
+			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), pageBlob, url);
+			Jm ("comp", "pagelist");
+			JV ("snapshot", this.snapshot.M ());
+			JV ("prevsnapshot", previousSnapshot.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			if (R.T () > 0) {
+				rdf.I ("bytes=");
+				rdf.v (R.M ());
+				JY ("x-ms-range", rdf.M ());
+			}
+
+			a (url.M (), 1, "");
+			ParsePageList ();
+		}
+
+		public string BuildBlockUrl (string blockBlob, string blockId) {
+			CheckContainer ();
+			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			JB (blockId, "BlockId must be specified when calling this method.");
+			PutBlock (blockBlob, blockId, rdf, null);
+			return rdf.M ();
+		}
+
+		/// <summary>
+		/// Commits a block list. When blockListString is non-empty it replaces the current Blocks;
+		/// when it is empty, the existing Blocks are committed. Before committing, the blob's
+		/// current headers are read so that its properties, metadata and ETag carry over into the
+		/// commit.
+		/// </summary>
+		public void CommitBlockList (string blockBlob, string blockListString) {
+			CheckContainer ();
+			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			try {
+				// Starts multi-request mode when the caller is not already in it. The finally
+				// block always clears N, even if UploadInBlocks set it first, because
+				// UploadInBlocks clears it right after anyway.
+				if (! base.N) {
+					base.N = true;
+					this.mR ();
+				}
+				TextBuffer savedHeaders = new TextBuffer ();
+				BlobItem item = new BlobItem ();
+				ObjectList existingMetadata = new ObjectList ();
+				JY ("If-Match", ifMatch.M ());
+				// The caller's extra headers are set aside for the probe request and put back
+				// afterwards. This way the probe does not send them, and they do not leak into it.
+				savedHeaders.eG (this.otherHeaders);
+				this.otherHeaders.n ();
+				// Any failure of the probe is swallowed, for example when the blob does not exist
+				// yet. In that case item stays empty and the commit uses only the caller's values.
+				try {
+					this.FetchBlobHeaders (blockBlob, "", item);
+					this.ReadMetadataHeaders (existingMetadata);
+				} catch (Exception) {
+				}
+
+				this.otherHeaders.eG (savedHeaders);
+				// If the probe found an existing blob whose type is not 0 (block), the call stops
+				// here. Committing blocks to a page or append blob would fail anyway.
+				if (((StringUtil) this).I (item.Ln ()) > 0 && item.Lh () != 0) {
+					throw new ServiceException (604, "The specified blob is not a block blob.");
+				}
+
+				this.ParseBlockListString (blockListString);
+				TextBuffer url = new TextBuffer ();
+				this.BuildUrl (container.M (), blockBlob, url);
+				Jm ("comp", "blocklist");
+				// The probe's ETag takes precedence over the IfMatch property. The commit then
+				// succeeds only if the blob has not changed since the probe, for example ETag
+				// "0x8D1" from the probe overrides IfMatch "0x8D0".
+				JY ("If-Match", ((StringUtil) this).I (item.LP ()) > 0 ? item.LP () : ifMatch.M ());
+				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
+				// back. Omitting it would make the commit drop the existing metadata.
+				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
+				// The lease Id is sent only when the probe reports the blob as leased. An unleased
+				// blob is committed without one.
+				if (item.LL ()) {
+					JY ("x-ms-lease-id", leaseId.M ());
+				}
+
+				// The stored content headers are copied only when the caller supplied no
+				// x-ms-blob- header of their own. If the caller set any of them, the caller's
+				// values win and none are carried over.
+				if (! this.otherHeaders.et ("x-ms-blob-")) {
+					JY ("x-ms-blob-cache-control", item.M ());
+					JY ("x-ms-blob-content-disposition", item.S ());
+					JY ("x-ms-blob-content-encoding", item.K ());
+					JY ("x-ms-blob-content-language", item.Y ());
+					JY ("x-ms-blob-content-md5", item.W ());
+					JY ("x-ms-blob-content-type", item.T ());
+				}
+
+				this.b ();
+				rdo.J ("BlockList", "");
+				TextBuffer elementName = new TextBuffer ();
+				for (int i = 0; i < blocks.Count; i ++) {
+					BlockEntry block = (BlockEntry) blocks [i];
+					// Each block becomes a Committed, Uncommitted or Latest element. The element
+					// name comes from the block's list type, not the type used when querying.
+					BlockListTypeToString (block.q (), false, elementName);
+					// With encoding on, the stored raw Id is converted (via block.C) before being
+					// written. PutBlock and ParseBlocks use the same setting, so Ids match in both
+					// directions.
+					if (this.encodeBlockIds) {
+						block.C (rdf);
+						base.v (elementName.M (), rdf.M ());
+					} else {
+						base.v (elementName.M (), block.p ());
+					}
+				}
+
+				rdo.K ();
+				rdo.o ();
+				a (url.M (), 5, rdo.C ());
+			} finally {
+				base.N = false;
+				ResetRequest ();
+			}
+		}
+
+		public void WritePages (string pageBlob, long writeOffset) {
+			CheckContainer ();
+			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			if (writeOffset < 0 || writeOffset % 512 != 0) throw new ServiceException (202, "WriteOffset must be greater than or equal to 0, and a multiple of 512.");
+			this.my ();
+			long dataSize = eI (blobData);
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), pageBlob, url);
+			Jm ("comp", "page");
+			this.q ("x-ms-page-write", "update");
+			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
+			rdf.K ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
+			this.q ("x-ms-range", rdf.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+
+			UploadData (url.M (), false);
+		}
+
+		/// <summary>
+		/// Only GET, HEAD, POST, PUT or DELETE are accepted. A blob name requires the Container
+		/// property to be set.
+		/// </summary>
+		public void SendRequest (string httpMethod, string blob, string body) {
+			if (container.T () == 0 && ((StringUtil) this).I (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
+			int method = Y (httpMethod, 1);
+			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			if (((StringUtil) this).I (blob) > 0) {
+				JV ("snapshot", this.snapshot.M ());
+			}
+
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			H (false, - 1L, false);
+
+			this.AL (url.M (), method, body, false);
+			this.W (blobData, false);
+			if (base.n ()) {
+				TextBuffer response = new TextBuffer ();
+				eb (response);
+				PV (response);
+			}
+		}
+
+		/// <summary>
+		/// publicAccess: 0 private, 1 blob, 2 container. The full SignedIdentifiers list is sent as
+		/// the access policy.
+		/// </summary>
+		public void SetContainerAccessPolicy (int publicAccess) {
+			CheckContainer ();
+			if (publicAccess < 0 || publicAccess > 2) throw new ServiceException (202, "PublicAccess must be 0, 1, or 2.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), "", url);
+			Jm ("restype", "container");
+			Jm ("comp", "acl");
+			JY ("x-ms-lease-id", leaseId.M ());
+			if (publicAccess > 0) {
+				this.q ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
+			}
+
+			this.b ();
+			rdo.J ("SignedIdentifiers", "");
+			for (int i = 0; i < signedIdentifiers.Count; i ++) {
+				ConnectionInfo identifier = (ConnectionInfo) signedIdentifiers [i];
+				rdo.J ("SignedIdentifier", "");
+				base.v ("Id", identifier.GetServer ());
+				rdo.J ("AccessPolicy", "");
+				base.v ("Start", identifier.GetUser ());
+				base.v ("Expiry", identifier.GetPassword ());
+				base.v ("Permission", identifier.GetDatabase ());
+				rdo.K ();
+				rdo.K ();
+			}
+
+			rdo.K ();
+			rdo.o ();
+			a (url.M (), 5, rdo.C ());
+		}
+
+		public void UndeleteBlob (string blob) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			Jm ("comp", "undelete");
+			a (url.M (), 5, "");
+		}
+
+		/// <summary>
+		/// Sends the content headers of the matching Blobs item, so the blob must first appear in
+		/// Blobs, for example through FetchBlobProperties.
+		/// </summary>
+		public void SetBlobProperties (string blob) {
+			CheckContainer ();
+			this.Z (blob, "Blob must be specified when calling this method.", true);
+			BlobItem item = this.FindBlob (blob);
+			if (item == null) {
+				TextBuffer message = new TextBuffer ();
+				message.I ("Could not find an item in the Blob");
+				message.v ("s collection property");
+				message.v (" with the specified blob name.");
+				throw new ServiceException (604, message.M ());
+			}
+
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			Jm ("comp", "properties");
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			JY ("x-ms-blob-cache-control", item.M ());
+			JY ("x-ms-blob-content-disposition", item.S ());
+			JY ("x-ms-blob-content-encoding", item.K ());
+			JY ("x-ms-blob-content-language", item.Y ());
+			JY ("x-ms-blob-content-md5", item.W ());
+			JY ("x-ms-blob-content-type", item.T ());
+
+			a (url.M (), 5, "");
+		}
+
+		public void SetBlobMetadata (string blob) {
+			CheckContainer ();
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			// An empty blob name targets the container's metadata instead of a blob's.
+			e (((StringUtil) this).I (blob) == 0, "restype", "container");
+			Jm ("comp", "metadata");
+			JY ("x-ms-lease-id", leaseId.M ());
+
+			this.AddMetadataHeaders (metadata);
+
+			a (url.M (), 5, "");
+		}
+
+		/// <summary>
+		/// A NewSize of -1 keeps the current size. sequenceNumAction: 0 none, 1 increment, 2
+		/// update, 3 max. Actions 2 and 3 require NewSequenceNum.
+		/// </summary>
+		public void SetPageBlobProperties (string pageBlob, long newSize, int sequenceNumAction, long newSequenceNum) {
+			CheckContainer ();
+			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			if (newSize != - 1 && (newSize < 0 || newSize % 512 != 0)) throw new ServiceException (202, "NewSize must be -1, or a value that is greater than or equal to 0 and a multiple of 512.");
+			if (sequenceNumAction < 0 || sequenceNumAction > 3) throw new ServiceException (202, "SequenceNumAction must be 0, 1, 2, or 3.");
+			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), pageBlob, url);
+			Jm ("comp", "properties");
+			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("If-Match", ifMatch.M ());
+			if (! (newSize == - 1)) {
+				base.Z ("x-ms-blob-content-length", newSize);
+			}
+
+			if (sequenceNumAction != 0) {
+				this.SequenceNumActionToString (sequenceNumAction, rdf);
+				this.q ("x-ms-sequence-number-action", rdf.M ());
+				if (! (sequenceNumAction < 2)) {
+					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
+				}
+			}
+
+			a (url.M (), 5, "");
+		}
+
+		/// <summary>
+		/// Names already carrying the x-ms-meta- prefix are sent as they are, so "x-ms-meta-a" and
+		/// "a" both go out as "x-ms-meta-a".
+		/// </summary>
+		private void AddMetadataHeaders (ObjectList entries) {
+			TextBuffer headerName = new TextBuffer ();
+			for (int i = 0; i < entries.Count; i ++) {
+				MetadataEntry2 entry = (MetadataEntry2) entries [i];
+				headerName.I (entry.v ());
+				if (! headerName.eL ("x-ms-meta-")) {
+					headerName.I ("x-ms-meta-");
+					headerName.v (entry.v ());
+				}
+
+				this.q (headerName.M (), entry.e ());
+			}
+		}
+
+		private void BuildUrl (string containerName, string blob, TextBuffer url) {
+			if (account.T () == 0) throw new ServiceException (603, "Account must be set.");
+			url.I (useHttps ? "https://" : "http://");
+			url.v (account.M ());
+			url.v (".blob");
+			url.v (endpoint.M ());
+			url.K ('/');
+			if (((StringUtil) this).I (containerName) > 0) {
+				url.v (containerName);
+				if (((StringUtil) this).I (blob) > 0) {
+					url.K ('/');
+					AuthSigner.n (blob, url);
+				}
+			}
+
+			this.AppendSharedAccessSignature (url);
+		}
+
+		/// <summary>
+		/// Each item is "C:", "U:" or "L:" followed by a block Id, and items are split on
+		/// BlockListStringSeparator. For example, "C:b1,U:b2" gives a committed block b1 and an
+		/// uncommitted block b2. A single malformed item throws before any item is added after it,
+		/// although the earlier items are already in the list. An empty string leaves Blocks
+		/// unchanged.
+		/// </summary>
+		private void ParseBlockListString (string blockListString) {
+			if (((StringUtil) this).I (blockListString) == 0) return;
+			StringList items = new StringList ();
+			g (blockListString, blockListSeparator.M (), items, false, false, true);
+			if (items.x () == 0) throw new ServiceException (202, "Malformed block list string.");
+			blocks.Clear ();
+			for (int i = 0; i < items.x (); i ++) {
+				string item = items.H (i);
+				int blockListType;
+				if (Y ("C:", item, 2) == 0) blockListType = 0;
+				else if (Y ("U:", item, 2) == 0) blockListType = 1;
+				else if (Y ("L:", item, 2) == 0) blockListType = 2;
+				else throw new ServiceException (202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
+				if (! (((StringUtil) this).I (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
+				AddBlockToList (ByteArrayHelper.eM (item, 2), blockListType);
+			}
+
+		}
+
+		/// <summary>
+		/// Only base blobs match: items with a snapshot time are skipped. The first match wins when
+		/// names repeat.
+		/// </summary>
+		private BlobItem FindBlob (string name) {
+			for (int i = 0; i < blobs.Count; i ++) {
+				BlobItem item = (BlobItem) blobs [i];
+				if (((StringUtil) this).I (item.LU ()) == 0 && ((StringUtil) this).v (name, item.Ln ()) == 0) return item;
+			}
+
+			return null;
+		}
+
+		/// <summary>
+		/// An empty output format or an empty value passes through unchanged. Otherwise the value
+		/// is parsed with inputFormat and reformatted.
+		/// </summary>
+		private string FormatDate (string value, string inputFormat, TextBuffer outputFormat) {
+			if (outputFormat.T () == 0 || value.Length == 0) return value;
+			else {
+				DateValue date = new DateValue (value, inputFormat);
+				return date.Format (outputFormat.M ());
+			}
+		}
+
+		protected internal void FetchBlobHeaders (string blob, string snapshotTime, BlobItem item) {
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			JV ("snapshot", snapshotTime);
+			a (url.M (), 3, "");
+			ReadBlobHeaders (blob, snapshotTime, item);
+		}
+
+		private int ParseBlobType (string value) {
+			if (((StringUtil) this).v (value, "AppendBlob") == 0) {
+				return 2;
+			} else if (((StringUtil) this).v (value, "PageBlob") == 0) {
+				return 1;
+			} else return 0;
+		}
+
+		private void BlobTypeToString (int blobType, TextBuffer result) {
+			switch (blobType) {
+			case 2:
+				result.I ("AppendBlob");
+				break;
+			case 1:
+				result.I ("PageBlob");
+				break;
+			default:
+				result.I ("BlockBlob");
+				break;
+			}
+
+		}
+
+		private void BlockListTypeToString (int blockListType, bool forQuery, TextBuffer result) {
+			switch (blockListType) {
+			case 2:
+				result.I (forQuery ? "all" : "Latest");
+				break;
+			case 1:
+				result.I (forQuery ? "uncommitted" : "Uncommitted");
+				break;
+			default:
+				result.I (forQuery ? "committed" : "Committed");
+				break;
+			}
+
+		}
+
+		private void LeaseActionToString (int leaseAction, TextBuffer result) {
+			switch (leaseAction) {
+			case 4:
+				result.I ("break");
+				break;
+			case 3:
+				result.I ("release");
+				break;
+			case 2:
+				result.I ("change");
+				break;
+			case 1:
+				result.I ("renew");
+				break;
+			default:
+				result.I ("acquire");
+				break;
+			}
+
+		}
+
+		private int ParseLeaseState (string value) {
+			if (((StringUtil) this).v (value, "broken") == 0) return 4;
+			else if (((StringUtil) this).v (value, "breaking") == 0) return 3;
+			else if (((StringUtil) this).v (value, "expired") == 0) return 2;
+			else if (((StringUtil) this).v (value, "leased") == 0) return 1;
+			else return 0;
+		}
+
+		private int ParsePublicAccess (string value) {
+			if (((StringUtil) this).v (value, "container") == 0) return 2;
+			else if (((StringUtil) this).v (value, "blob") == 0) return 1;
+			else return 0;
+		}
+
+		private void SequenceNumActionToString (int action, TextBuffer result) {
+			switch (action) {
+			case 3:
+				result.I ("max");
+				break;
+			case 2:
+				result.I ("update");
+				break;
+			case 1:
+				result.I ("increment");
+				break;
+			default:
+				result.n ();
+				break;
+			}
+
+		}
+
+		private void ParseSignedIdentifiers () {
+			if (base.H ("/SignedIdentifiers")) {
+				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+					ConnectionInfo identifier = new ConnectionInfo ();
+					e ("/SignedIdentifiers", i, "/Id");
+					identifier.SetServer (this.S ());
+					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Expiry")) {
+						identifier.SetPassword (this.S ());
+					}
+
+					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Permission")) {
+						identifier.SetDatabase (this.S ());
+					}
+
+					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Start")) {
+						identifier.SetUser (this.S ());
+					}
+
+					signedIdentifiers.Add ((object) identifier);
+				}
+
+			}
+
+		}
+
+		private void ReadBlobHeaders (string blob, string snapshotTime, BlobItem item) {
+			item.q ();
+			item.Y (eO ("x-ms-access-tier"));
+			item.J (eO ("x-ms-access-tier-change-time"));
+			item.o (r ("true", eO ("x-ms-access-tier-inferred")) == 0);
+			item.g (eO ("x-ms-archive-status"));
+			item.K (eO ("Cache-Control"));
+			item.T (container.M ());
+			item.W (eO ("Content-Disposition"));
+			item.r (eO ("Content-Encoding"));
+			item.D (eO ("Content-Language"));
+			item.q (o (eO ("Content-Length")));
+			item.S (eO ("Content-MD5"));
+			item.Z (eO ("Content-Type"));
+			item.JY (eO ("x-ms-creation-time"));
+			item.JJ (eO ("ETag"));
+			item.Jo (r ("locked", eO ("x-ms-lease-status")) == 0);
+			item.Jm (r ("infinite", eO ("x-ms-lease-duration")) == 0);
+			item.JV (this.ParseLeaseState (eO ("x-ms-lease-state")));
+			item.Jg (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.JK (blob);
+			item.Jf (snapshotTime);
+			item.JW (this.ParseBlobType (eO ("x-ms-blob-type")));
+			if (item.Lh () == 1) {
+				item.JB (o (eO ("x-ms-blob-sequence-number")));
+			}
+
+		}
+
+		/// <summary>
+		/// The container name is taken from the response and falls back to the Container property.
+		/// BlobPrefix entries go to the prefix events, not to Blobs.
+		/// </summary>
+		private void ParseBlobList () {
+			TextBuffer containerName = new TextBuffer ();
+			if (! K ("/EnumerationResults", "ContainerName", containerName)) {
+				containerName.eG (container);
+			}
+
+			base.b ("/EnumerationResults/Blobs");
+			int count = base.M ();
+			TextBuffer path = new TextBuffer ();
+			for (int i = 1; ! (i > count); i ++) {
+				D ("/EnumerationResults/Blobs", i);
+				if (((StringUtil) this).v ("Blob", a ()) == 0) {
+					path.I (base.I ());
+					BlobItem item = new BlobItem ();
+					item.T (containerName.M ());
+					if (K (path.M (), "/Properties/AccessTier")) {
+						item.Y (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/AccessTierChangeTime")) {
+						item.J (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/AccessTierInferred")) {
+						item.o (p ());
+					}
+
+					if (K (path.M (), "/Properties/ArchiveStatus")) {
+						item.g (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Cache-Control")) {
+						item.K (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Content-Disposition")) {
+						item.W (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Content-Encoding")) {
+						item.r (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Content-Language")) {
+						item.D (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Content-Length")) {
+						item.q (this.Z ());
+					}
+
+					if (K (path.M (), "/Properties/Content-MD5")) {
+						item.S (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Content-Type")) {
+						item.Z (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Creation-Time")) {
+						item.JY (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/Etag")) {
+						item.JJ (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/LeaseStatus")) {
+						item.Jo (((StringUtil) this).v ("locked", this.S ()) == 0);
+					}
+
+					if (K (path.M (), "/Properties/LeaseDuration")) {
+						item.Jm (((StringUtil) this).v ("infinite", this.S ()) == 0);
+					}
+
+					if (K (path.M (), "/Properties/LeaseState")) {
+						item.JV (this.ParseLeaseState (this.S ()));
+					}
+
+					if (K (path.M (), "/Properties/RemainingRetentionDays")) {
+						item.JX (base.C ());
+					}
+
+					if (K (path.M (), "/Properties/Last-Modified")) {
+						item.Jg (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+					}
+
+					if (K (path.M (), "/Name")) {
+						item.JK (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/x-ms-blob-sequence-number")) {
+						item.JB (this.Z ());
+					}
+
+					if (K (path.M (), "/Snapshot")) {
+						item.Jf (this.S ());
+					}
+
+					if (K (path.M (), "/Deleted")) {
+						item.Jc (p ());
+					}
+
+					if (K (path.M (), "/Properties/DeletedTime")) {
+						item.JT (this.S ());
+					}
+
+					if (K (path.M (), "/Properties/BlobType")) {
+						item.JW (this.ParseBlobType (this.S ()));
+					}
+
+					blobs.Add ((object) item);
+					FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
+					// skipped.
+					if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
+						path.I (base.I ());
+						int metadataCount = base.M ();
+						for (int j = 1; ! (j > metadataCount); j ++) {
+							D (path.M (), j);
+							if (((StringUtil) this).v ("x-ms-invalid-name", a ()) != 0) {
+								FireMetadataList (item.a (), item.Ln (), item.LU (), a (), this.S ());
+							}
+
+						}
+
+					}
+
+				} else if (((StringUtil) this).v ("BlobPrefix", a ()) == 0) {
+					e ("/EnumerationResults/Blobs", i, "/Name");
+					if (storePrefixList) {
+						this.prefixList.q (this.S ());
+					}
+
+					FirePrefixList (this.S ());
+				}
+
+			}
+
+		}
+
+		/// <summary>
+		/// Replaces Blocks: committed blocks first, then uncommitted ones.
+		/// </summary>
+		private void ParseBlockList () {
+			blocks.Clear ();
+			this.ParseBlocks ("/BlockList/CommittedBlocks", 0);
+			this.ParseBlocks ("/BlockList/UncommittedBlocks", 1);
+		}
+
+		private void ParseBlocks (string path, int blockListType) {
+			if (base.H (path)) {
+				// XML element indexes here start at 1.
+				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+					BlockEntry block = new BlockEntry ();
+					e (path, i, "/Name");
+					if (this.encodeBlockIds) {
+						rdf.I (this.S ());
+						rdf.a ();
+						block.p (rdf.M ());
+					} else {
+						block.p (this.S ());
+					}
+
+					e (path, i, "/Size");
+					block.U (base.C ());
+					block.b (blockListType);
+					blocks.Add ((object) block);
+					FireBlockList (block.p (), block.q (), block.C ());
+				}
+
+			}
+
+		}
+
+		private void ReadContainerHeaders (string name, ContainerItem item) {
+			item.J ();
+			item.x (eO ("ETag"));
+			item.I (r ("true", eO ("x-ms-has-immutability-policy")) == 0);
+			item.M (r ("true", eO ("x-ms-has-legal-hold")) == 0);
+			item.H (r ("locked", eO ("x-ms-lease-status")) == 0);
+			// The lease and boolean flags compare header text exactly: only "locked", "infinite"
+			// and "true" count. Any other value, or a missing header, gives false.
+			item.C (r ("infinite", eO ("x-ms-lease-duration")) == 0);
+			item.K (this.ParseLeaseState (eO ("x-ms-lease-state")));
+			item.a (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.p (name);
+			item.T (this.ParsePublicAccess (eO ("x-ms-blob-public-access")));
+		}
+
+		private void ParseContainerList () {
+			base.b ("/EnumerationResults/Containers");
+			int count = base.M ();
+			TextBuffer path = new TextBuffer ();
+			for (int i = 1; ! (i > count); i ++) {
+				D ("/EnumerationResults/Containers", i);
+				path.I (base.I ());
+				ContainerItem item = new ContainerItem ();
+				if (K (path.M (), "/Properties/Etag")) {
+					item.x (this.S ());
+				}
+
+				if (K (path.M (), "/Properties/HasImmutabilityPolicy")) {
+					item.I (p ());
+				}
+
+				if (K (path.M (), "/Properties/HasLegalHold")) {
+					item.M (p ());
+				}
+
+				if (K (path.M (), "/Properties/LeaseStatus")) {
+					item.H (((StringUtil) this).v ("locked", this.S ()) == 0);
+				}
+
+				if (K (path.M (), "/Properties/LeaseDuration")) {
+					item.C (((StringUtil) this).v ("infinite", this.S ()) == 0);
+				}
+
+				if (K (path.M (), "/Properties/LeaseState")) {
+					item.K (this.ParseLeaseState (this.S ()));
+				}
+
+				if (K (path.M (), "/Properties/Last-Modified")) {
+					item.a (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+				}
+
+				if (K (path.M (), "/Name")) {
+					item.p (this.S ());
+				}
+
+				if (K (path.M (), "/Properties/PublicAccess")) {
+					item.T (this.ParsePublicAccess (this.S ()));
+				}
+
+				containers.Add ((object) item);
+				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
+				if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
+					path.I (base.I ());
+					int metadataCount = base.M ();
+					for (int j = 1; ! (j > metadataCount); j ++) {
+						D (path.M (), j);
+						if (((StringUtil) this).v ("x-ms-invalid-name", a ()) != 0) {
+							FireMetadataList (item.S (), "", "", a (), this.S ());
+						}
+
+					}
+
+				}
+
+			}
+
+		}
+
+		private void ReadCopyHeaders () {
+			this.copyId.I (eO ("x-ms-copy-id"));
+			copyProgress.I (eO ("x-ms-copy-progress"));
+			this.copyStatus.I (eO ("x-ms-copy-status"));
+			copyStatusDesc.I (eO ("x-ms-copy-status-description"));
+		}
+
+		/// <summary>
+		/// Only x-ms-meta- headers are kept, with the 10-character prefix removed. For example,
+		/// "x-ms-meta-owner" becomes "owner".
+		/// </summary>
+		private void ReadMetadataHeaders (ObjectList entries) {
+			TextBuffer headerName = new TextBuffer ();
+			ObjectList headers = ts ();
+			for (int i = 0; i < headers.Count; i ++) {
+				ResponseHeader header = (ResponseHeader) headers [i];
+				headerName.I (header.b ());
+				if (headerName.eL ("x-ms-meta-")) {
+					headerName.C (10);
+
+					MetadataEntry2 entry = new MetadataEntry2 ();
+					entry.v (headerName.M ());
+					entry.e (header.n ());
+					entries.Add ((object) entry);
+				}
+
+			}
+
+		}
+
+		private void ParsePageList () {
+			pageRanges.Clear ();
+			base.b ("/PageList");
+			for (int count = base.M (), i = 1; ! (i > count); i ++) {
+				PageRange range = new PageRange ();
+				D ("/PageList", i);
+				range.x (((StringUtil) this).v ("ClearRange", a ()) == 0);
+				e ("/PageList", i, "/Start");
+				range.I (this.Z ());
+				e ("/PageList", i, "/End");
+				range.M (this.Z ());
+				pageRanges.Add ((object) range);
+			}
+
+		}
+
+		/// <summary>
+		/// Uploads one block. With encoding on, encodedId gets the encoded form of blockId, which
+		/// is also the query value the server sees. The raw blockId is what enters the block list.
+		/// When data is null, blobData is sent instead.
+		/// </summary>
+		private void PutBlock (string blob, string blockId, TextBuffer encodedId, ByteBuffer data) {
+			TextBuffer url = new TextBuffer ();
+			this.BuildUrl (container.M (), blob, url);
+			Jm ("comp", "block");
+			encodedId.n ();
+			if (this.encodeBlockIds) {
+				encodedId.jI (blockId, ((StringUtil) this).I (blockId));
+			} else {
+				encodedId.I (blockId);
+			}
+
+			Jm ("blockid", encodedId.M ());
+			JY ("x-ms-lease-id", leaseId.M ());
+			if (data != null) {
+				SendRequestBody (url.M (), 5, data.v (), data.l (), false);
+			} else {
+				UploadData (url.M (), false);
+			}
+
+			// The block is recorded as Uncommitted (1), because it stays uncommitted until
+			// CommitBlockList runs.
+			if (autoAddBlocks) {
+				AddBlockToList (blockId, 1);
+			}
+
+		}
+
+		/// <summary>
+		/// Sends blobData, or the source behind rcy, as the body. With allowTempFile and mk() true,
+		/// the data is first staged to a temp file and the size is re-read from it. The temp file
+		/// is deleted in finally even if sending fails.
+		/// </summary>
+		private void UploadData (string url, bool allowTempFile) {
+			this.my ();
+			TextBuffer tempFile = new TextBuffer ();
+			bool tempFileCreated = false;
+			long dataSize = eI (blobData);
+			if (allowTempFile && (dataSize > 0 || rcy != null) && this.mk ()) {
+				ea (tempFile);
+				AB (tempFile.M (), true, blobData, rcy);
+				tempFileCreated = true;
+				dataSize = el (tempFile.M ());
+			}
+
+			bool sendBuffer = eh (tempFile.M ());
+			try {
+				eS (dataSize);
+				if (sendBuffer) {
+					SendRequestBody (url, 5, blobData.v (), blobData.l (), false);
+				} else {
+					// For a file-backed body the signer is given the real size, since no array
+					// length is available here.
+					signer.K (dataSize);
+					a (url, 5, "");
+				}
+
+			} finally {
+				this.mH ();
+				if (tempFileCreated) eM (tempFile.M ());
+			}
+		}
+
+		/// <summary>
+		/// Uploads the blob as blocks and then commits them. If rct already covers dataSize,
+		/// nothing more is sent and only the commit runs. If rct is zero, the block list is cleared
+		/// first. If rct is above zero, blocks from the earlier run are kept, so the upload
+		/// resumes.
+		/// </summary>
+		private void UploadInBlocks (string blob, long dataSize) {
+			TextBuffer tempFile = new TextBuffer ();
+			bool tempFileCreated = false;
+			bool oldSendMetadataOnPutBlockList = sendMetadataOnPutBlockList;
+			try {
+				// N marks that a multi-request upload is in progress. SendRequestBody checks it
+				// and keeps shared state between the block requests.
+				base.N = true;
+				this.mR ();
+				if (rct < dataSize) {
+					if (rct == 0) {
+						blocks.Clear ();
+					}
+
+					if ((dataSize > 0 || rcy != null) && this.mk ()) {
+						ea (tempFile);
+						AB (tempFile.M (), true, blobData, rcy);
+						tempFileCreated = true;
+						dataSize = el (tempFile.M ());
+					}
+
+					uploadBlobName.I (blob);
+					this.q (dataSize, blobData, tempFile.M ());
+				}
+
+				// The commit inside this upload sends metadata only when SendMetadata is set, the
+				// same rule a single-request create follows. The caller's
+				// SendMetadataOnPutBlockList is put back in finally.
+				sendMetadataOnPutBlockList = sendMetadata;
+				CommitBlockList (blob, "");
+				// Cleared only after a successful commit. If any step throws, rct keeps the bytes
+				// already sent, so a later CreateBlob call resumes instead of starting over.
+				rct = 0;
+			} finally {
+				// Every temporary change is undone here even on failure: the metadata flag, the N
+				// flag, the upload name and the temp file. The request state is reset too.
+				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
+				base.N = false;
+				uploadBlobName.n ();
+				if (tempFileCreated) eM (tempFile.M ());
+				ResetRequest ();
+			}
+		}
+
+		private void CheckContainer () {
+			if (container.T () == 0) throw new ServiceException (604, "The Container property must be set before calling this method.");
+		}
+
+		/// <summary>
+		/// Called once per buffered chunk of a block upload. Each chunk becomes a block with an Id
+		/// from er. Auto-add and Id encoding are forced on, so every block lands in the list that
+		/// CommitBlockList later writes, whatever the caller configured.
+		/// </summary>
+		protected internal override void SendBufferedContent (ByteBuffer buffer, long offset) {
+			bool oldAutoAddBlocks = autoAddBlocks;
+			bool oldEncodeBlockIds = this.encodeBlockIds;
+			autoAddBlocks = this.encodeBlockIds = true;
+			try {
+				TextBuffer blockId = new TextBuffer ();
+				er (blockId);
+				PutBlock (uploadBlobName.M (), blockId.M (), rdf, buffer);
+				// rct counts the bytes already sent. UploadInBlocks compares it with the total
+				// size, and CreateBlob treats a positive value as an upload to continue.
+				rct += buffer.l ();
+			} finally {
+				// Restored in finally, so a failed PutBlock does not leave the caller's
+				// AutoAddBlocks or EncodeBlockIds settings changed.
+				autoAddBlocks = oldAutoAddBlocks;
+				this.encodeBlockIds = oldEncodeBlockIds;
+			}
+
+		}
+
+		private void AddCustomQueryParameters (bool skipExisting) {
+			for (int i = 0; i < this.queryParameters.Count; i ++) {
+				NameValuePair parameter = (NameValuePair) this.queryParameters [i];
+				if (!(skipExisting && JX (rda, parameter.b ()))) {
+					Jm (parameter.b (), parameter.n ());
+				}
+			}
+
+		}
+
+		/// <summary>
+		/// A leading "?" on the signature is removed, and the signature is joined with "?" or
+		/// "&amp;" depending on whether the URL already has a query.
+		/// </summary>
+		private void AppendSharedAccessSignature (TextBuffer url) {
+			if (((StringUtil) this).I (GetSharedAccessSignature ()) > 0) {
+				TextBuffer signature = new TextBuffer ();
+				signature.I (GetSharedAccessSignature ());
+				int index = signature.eR ('?');
+				if (index > - 1) {
+					signature.C (index + 1);
+				}
+
+				index = url.eR ('?');
+				if (index == - 1) {
+					url.v ("?" );
+				} else {
+					url.v ("&" );
+				}
+
+				url.v (signature.M ());
+			}
+
+		}
+
+		/// <summary>
+		/// Moves any query in url into the request parameters (rda) and rebuilds the query from
+		/// them. A pair without a value, or with an empty value, keeps an empty value. A pair with
+		/// an empty name is dropped.
+		/// </summary>
+		private void BuildRequestUrl (string url, TextBuffer result) {
+			result.I (url);
+			result.p ();
+			int queryStart = result.eR ('?');
+			if (queryStart > - 1) {
+				StringList pairs = new StringList ();
+				J (result.ef (queryStart + 1), "&", pairs);
+				result.T (0, queryStart);
+				TextBuffer name = new TextBuffer ();
+				TextBuffer value = new TextBuffer ();
+				for (int i = 0; i < pairs.x (); i ++) {
+					name.I (pairs.H (i));
+					int separator = name.eR ('=');
+					if (separator < 0 || ! (separator < name.T () - 1)) {
+						value.n ();
+					} else if (separator > 0) {
+						value.I (name.ef (separator + 1));
+						value.W ();
+						name.T (0, separator);
+					} else continue;
+
+					Jm (name.M (), value.M ());
+				}
+
+			}
+
+			// The rebuilt query follows the order of rda, so parameters added earlier appear
+			// first.
+			for (int i = 0; i < rda.Count; i ++) {
+				NameValuePair parameter = (NameValuePair) rda [i];
+				result.K (i > 0 ? '&' : '?');
+				result.eK (parameter.b ());
+				result.K ('=');
+				result.eK (parameter.n ());
+			}
+
+		}
+
+		/// <summary>
+		/// Extra header text is split on CRLF. A line without a colon is treated as a continuation
+		/// of the previous header and appended with a space. Such a line before any header is
+		/// ignored.
+		/// </summary>
+		private void AddRequestHeaders () {
+			TextBuffer line = new TextBuffer ();
+			this.q ("x-ms-version", apiVersion.M ());
+			HeaderParser parser = new HeaderParser ();
+			HeaderEntry2 header = null;
+			parser.C (this.otherHeaders.M (), "\r\n");
+			parser.C (true);
+			while (parser.q ()) {
+				line.I (parser.p ());
+				int colon = line.eR (':');
+				if (! (colon < 0)) {
+					header = new HeaderEntry2 ();
+					header.p (line.M (), colon);
+					line.ep (colon + 1);
+					line.l ();
+					header.Ps (line.M ());
+					rcz.Add ((object) header);
+				} else if (header != null) {
+					line.l ();
+					header.PP (" " );
+					header.PP (line.M ());
+				}
+
+			}
+
+		}
+
+		/// <summary>
+		/// An explicit Authorization value is used first, then an OAuth access token, and only then
+		/// a key signature built from Account and AccessKey.
+		/// </summary>
+		private void SetAuthorizationHeader (int method, string url) {
+			if (authorization.T () == 0) {
+				if (((StringUtil) this).I (oauth.GetAccessToken ()) > 0) {
+					base.Nj (oauth.GetAccessToken ());
+				} else {
+					TextBuffer methodName = new TextBuffer ();
+					TextBuffer signature = new TextBuffer ();
+					J (method, methodName);
+					signer.W (account.M (), accessKey.M ());
+					signer.J (methodName.M (), url, rda, rcz, signature);
+					base.Nj (signature.M ());
+				}
+
+			} else {
+				base.Nj (authorization.M ());
+			}
+
+		}
+
+		private void BuildHeaderString () {
+			TextBuffer headers = new TextBuffer ();
+			NameValuePair header = null;
+			for (int i = 0; i < rcz.Count; i ++) {
+				header = (NameValuePair) rcz [i];
+				headers.v (header.b ());
+				headers.v (": ");
+				headers.v (header.n ());
+				headers.v ("\r\n");
+			}
+
+			base.QG (headers.M ());
+		}
+
+		/// <summary>
+		/// Bodies go out here. When an access token exists, refreshes automatically, and neither an
+		/// explicit Authorization nor an AccessKey is set, the token is fetched again before
+		/// signing, so a stale token is not used. When a key or explicit header is present, the
+		/// current token is left as it is.
+		/// </summary>
+		protected internal override void SendRequestBody (string url, int method, byte[] data, int length, bool flag) {
+			// A negative length means "send the whole array". This lets callers pass -1 instead of
+			// computing data.Length themselves.
+			if (length < 0) length = data.Length;
+			if (oauth.HasAccessToken () && oauth.IsAutomaticRefresh () && authorization.T () == 0 && accessKey.T () == 0) {
+				oauth.FetchAccessToken (false);
+				base.Nj (oauth.GetAccessToken ());
+			}
+
+			try {
+				TextBuffer requestUrl = new TextBuffer ();
+				// Custom query parameters are added before the URL is rebuilt and signed, so they
+				// are covered by the signature. With false, a name already present gets a second
+				// entry rather than being skipped.
+				this.AddCustomQueryParameters (false);
+				BuildRequestUrl (url, requestUrl);
+				AddRequestHeaders ();
+				if (length > 0) {
+					// The body length goes to the signer only when there is a body. A zero-length
+					// request leaves the signer's length untouched.
+					signer.K (length);
+				}
+
+				// Signing needs the final URL and the complete header list, so this must come
+				// after BuildRequestUrl and AddRequestHeaders. Moving it earlier would sign an
+				// incomplete request.
+				SetAuthorizationHeader (method, requestUrl.M ());
+				BuildHeaderString ();
+				base.et (requestUrl.M ());
+				this.C (data, 0, length);
+				D (method, flag);
+			} finally {
+				// During a block upload the base N flag is true, so this reset is skipped and
+				// state survives between blocks. UploadInBlocks and CommitBlockList clear N and
+				// reset the request themselves in their own finally blocks.
+				if (!base.N) this.mR ();
+				this.mS ();
+				ResetRequest ();
+			}
+		}
+
+		protected internal override void ResetRequest () {
+			base.ResetRequest ();
+			base.Nj ("");
+			base.er ("");
+			base.QG ("");
+			base.NB ("");
+		}
+
+		/// <summary>
+		/// An x-ms-error-code header becomes an exception. AuthenticationFailed maps to 603 and any
+		/// other code to 600.
+		/// </summary>
+		protected internal override void CheckServerError () {
+			string errorCode = eO ("x-ms-error-code");
+			if (! (((StringUtil) this).I (errorCode) > 0)) return;
+			TextBuffer message = new TextBuffer ();
+			try {
+				message.K ("Server Error [%s]: ", new object[] {
+					errorCode});
+				message.v (eu (iz ()));
+			} catch (Exception) {
+			}
+
+			if (message.T () > 0) {
+				if (message.et ("AuthenticationFailed")) {
+					throw new ServiceException (603, message.M ());
+				} else {
+					throw new ServiceException (600, message.M ());
+				}
+
+			}
+
+		}
+
+		/// <summary>
+		/// If the error body cannot be parsed, its raw text is used as the message. The exception
+		/// is thrown either way.
+		/// </summary>
+		protected internal override void ThrowXmlError (TextBuffer response) {
+			TextBuffer message = new TextBuffer ();
+			base.r ();
+			try {
+				base.f.b (response.M ());
+				base.f.S ();
+				base.b ("/Error/Code");
+				message.K ("Server Error [%s]", new object[] {
+					this.S ()});
+				if (base.H ("/Error/Message")) {
+					message.v (": ");
+					message.v (this.S ());
+				}
+
+				if (base.H ("/Error/Reason")) {
+					message.v (" (Reason: ");
+					message.v (this.S ());
+					message.K (')');
+				}
+
+				if (base.H ("/Error/HeaderName")) {
+					message.v (" (HeaderName: ");
+					message.v (this.S ());
+					message.K (')');
+				}
+
+				if (base.H ("/Error/QueryParameterName")) {
+					message.v (" (QueryParameterName: ");
+					message.v (this.S ());
+					message.K (')');
+				}
+
+			} catch (Exception) {
+				message.J (response.S ());
+			}
+
+			if (message.et ("AuthenticationFailed")) {
+				throw new ServiceException (603, message.M ());
+			} else {
+				throw new ServiceException (600, message.M ());
+			}
+
+		}
+
+		public void FireBlobList (string name, string containerName, int blobType, string snapshotTime, long contentLength, string contentType, string creationTime, string lastModified, string eTag, bool deleted, bool leased, int leaseState) {
+			if (listener != null) {
+				listener.FireBlobList (name, containerName, blobType, snapshotTime, contentLength, contentType, creationTime, lastModified, eTag, deleted, leased, leaseState);
+			}
+		}
+
+		public void FireBlockList (string blockId, int blockListType, int size) {
+			if (listener != null) {
+				listener.FireBlockList (blockId, blockListType, size);
+			}
+		}
+
+		public void FireContainerList (string name, string eTag, string lastModified, bool leased, int publicAccess) {
+			if (listener != null) {
+				listener.FireContainerList (name, eTag, lastModified, leased, publicAccess);
+			}
+		}
+
+		public override void FireFragmentComplete (int fragment, int fragmentCount, bool[] interrupt) {
+			if (listener != null) {
+				listener.FireFragmentComplete (fragment, fragmentCount, interrupt);
+			}
+		}
+
+		public void FireMetadataList (string containerName, string blobName, string snapshotTime, string name, string value) {
+			if (listener != null) {
+				listener.FireMetadataList (containerName, blobName, snapshotTime, name, value);
+			}
+		}
+
+		public void FirePrefixList (string value) {
+			if (listener != null) {
+				listener.FirePrefixList (value);
+			}
+		}
+	}
+}

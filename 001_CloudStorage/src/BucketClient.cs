@@ -1,0 +1,292 @@
+namespace CloudStorage {
+    using System.Threading.Tasks;
+
+    internal sealed class BucketClient : B2Api {
+        public bool IsTransactionOpen;
+        private TextBuffer2 pathBuffer = new TextBuffer2();
+        private DateTimeFormatter dateFormatter = new DateTimeFormatter();
+        private TextBuffer2 timestampBuffer = new TextBuffer2();
+        private StringList2 bucketIds = new StringList2();
+        private StringList2 bucketPaths = new StringList2();
+
+        public BucketClient(object owner, object options) : base(owner, options) {
+            IsTransactionOpen = false;
+        }
+        
+        public string FormatTimestamp(long value) {
+            timestampBuffer.D();
+            // Zero means no timestamp and yields an empty string rather than a formatted epoch.
+            if (value == 0) return timestampBuffer.K();
+
+            try {
+                dateFormatter.S(value);
+                dateFormatter.x(timestampBuffer, "yyyy-MM-ddTHH:mm:ss.xxx'Z'");
+            }
+            catch (System.Exception) {
+                // If formatting fails the raw number is written instead, so the caller always gets
+                // some text.
+                timestampBuffer.I(value);
+            }
+            return timestampBuffer.K();
+        }
+
+        private string NormalizePath(string path) {
+            //first let's remove any leading and trailing "/",  inter '/' are ok since they can encode 'folders'
+            this.pathBuffer.S(path);
+            // Only one leading and one trailing slash are removed; for example "/a/b/" becomes
+            // "a/b", while "//a" keeps one slash.
+            if (this.pathBuffer.eQ("/")) this.pathBuffer.C(1);
+            if (this.pathBuffer.ee("/")) this.pathBuffer.n(0, this.pathBuffer.W() - 1);
+            return this.pathBuffer.K();
+        }
+        
+        private void CacheBucketId(string path, string id) {
+            // Empty paths and a bare "/" are never cached, since both normalize to nothing and
+            // would collide under one key.
+            if (((CharsetHolder)this).W(path) == 0 || ((CharsetHolder)this).C("/", path) == 0) return;
+
+            //let's save all item ids
+            path = this.NormalizePath(path);
+            // The first id cached for a path wins; a repeated path is ignored, so both lists stay
+            // the same length and index-aligned.
+            if (this.bucketPaths.v(path) < 0) {
+                this.bucketPaths.b(path);
+                bucketIds.b(id);
+            }
+        }
+        
+        private void RemoveCachedId(string id) {
+            int index = bucketIds.v(id);
+            if (index > -1) {
+                // Both lists are removed at the same index to keep each path paired with its id.
+                this.bucketPaths.I(index);
+                bucketIds.I(index);
+            }
+        }
+        
+        private bool TryGetCachedId(string path, TextBuffer2 result) {
+            if (((CharsetHolder)this).W(path) == 0 || ((CharsetHolder)this).C("/", path) == 0) return false;
+            
+            //let's find out if we have a cached id for this
+            path = this.NormalizePath(path);
+            int index = this.bucketPaths.v(path);
+            if (index > -1) {
+                result.S(this.bucketIds.U(index));
+                return true;
+            }
+            return false;
+        }
+
+        private async Task ResolveBucketIdAsync(string bucketPath, TextBuffer2 resultBuffer) {
+            TextBuffer2 normalized;
+            TextBuffer2 bucketName;
+            bool found;
+            BucketEntry entry;
+            
+            normalized = new TextBuffer2();
+            normalized.S(NormalizePath(bucketPath));
+            if (!TryGetCachedId(normalized.K(), resultBuffer)) {
+                bucketName = new TextBuffer2();
+                TextBuffer2 itemName = new TextBuffer2();
+                TransferBase.SplitPath(normalized.K(), bucketName, itemName, true);
+                
+                await pV();
+
+                found = false;
+                // Every listed bucket is cached while scanning, not just the match, so later
+                // lookups for other buckets skip the listing call.
+                for (int i = 0; i < l().Count; i++) {
+                    entry = (BucketEntry) l()[i];
+                    CacheBucketId(entry.b(), entry.p());
+                    if (bucketName.Z(entry.b())) {
+                        resultBuffer.S(entry.p());
+                        found = true;
+                        break;
+                    }
+                }
+                if (!found) {
+                    resultBuffer.D();
+                    TextBuffer2 message;
+                    message = new TextBuffer2();
+                    message.S("Bucket not found: ");
+                    message.v(bucketName.K());
+                    // The 604 code marks a bucket name that the account listing does not contain;
+                    // the result buffer is cleared first so callers never see a stale id.
+                    throw new ApiException(604, message.K());
+                }
+                bucketName = null;
+                itemName = null;
+            }
+
+        }
+        
+        public async Task CreateFolderAsync(string path) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            // parse path for bucket and blob name.
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+            
+            // The bucket buffer is overwritten with the resolved id, so later calls receive the id
+            // instead of the name.
+            await ResolveBucketIdAsync(bucket.K(), bucket);
+            
+            await r(bucket.K(), item.K());
+        }
+
+        public async Task RemoveFolderAsync(string path) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+            
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            // parse path for bucket and blob name.
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+
+            await p(bucket.K(), item.K());
+
+        }
+
+        public async Task UploadAsync(string path, bool preserveFolder) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+
+            // With no bucket in the path, the account's bucket list is fetched and nothing else is
+            // done.
+            if (bucket.W() == 0) {
+                await pV();
+                return;
+            }
+
+            // The flag is raised only while the bucket id is resolved and is always lowered again,
+            // even if resolution throws.
+            this.IsTransactionOpen = true;
+            try {
+                await ResolveBucketIdAsync(bucket.K(), bucket);
+            }
+            finally {
+                this.IsTransactionOpen = false;
+            }
+
+            if (!preserveFolder) e("/");
+            if (item.W() > 0) {
+                // A trailing slash makes the item name act as a folder prefix.
+                if (!item.ee("/")) item.v("/");
+                g(item.K());
+            }
+
+            try {
+                // Listing repeats while a continuation value is non-empty, so results of any size
+                // are read page by page.
+                do {
+                    await pA(bucket.K());
+                } while (((CharsetHolder)this).W(o()) > 0);
+            }
+            finally {
+                // The prefix, delimiter and continuation state are reset even after a failure so
+                // the next listing starts clean.
+                e("");
+                g("");
+                U("");
+            }
+        }
+
+        public async Task StoreAsync(string path) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+            string bucketId;
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+
+            // A path naming only a bucket creates the bucket and caches its returned id for later
+            // lookups.
+            if (item.W() == 0) {
+                bucketId = await t(bucket.K(), "");
+                CacheBucketId(bucket.K(), bucketId);
+                bucketId = null;
+                return;
+            }
+            
+            if (!item.ee("/")) item.v("/");
+            
+            //refresh the top items
+            await ResolveBucketIdAsync(bucket.K(), bucket);
+            
+            await H(bucket.K(), item.K());
+        }
+
+        public async Task DeleteTreeAsync(string path) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+            UploadEvents entry;
+            
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+
+            await ResolveBucketIdAsync(bucket.K(), bucket);
+
+            // Deleting a whole bucket first pages through its pending entries and handles each one
+            // before the bucket itself is removed.
+            if (item.W() == 0) {
+                do {
+                    await pI(bucket.K());
+                } while (((CharsetHolder)this).W(ph()) > 0);
+
+                // Entries are walked from last to first.
+                for (int i = K().Count - 1; i >= 0; i--) {
+                    entry = (UploadEvents) K()[i];
+                    if (((CharsetHolder)this).C("start", entry.D()) == 0) {
+                        await pq(entry.l());
+                    }
+                    else {
+                        await pe(entry.l());
+                    }
+                }
+
+                await pO(bucket.K());
+                // The cache entry is dropped after removal so a recreated bucket of the same name
+                // is looked up afresh.
+                RemoveCachedId(bucket.K());
+                return;
+            }
+
+            if (!item.ee("/")) item.v("/");
+            await r(bucket.K(), item.K());
+        }
+        
+        public async Task CreateItemAsync(string path, bool overwrite) {
+            TextBuffer2 bucket;
+            TextBuffer2 item;
+            bool exists;
+            bucket = new TextBuffer2();
+            item = new TextBuffer2();
+            path = this.NormalizePath(path);
+            TransferBase.SplitPath(path, bucket, item, true);
+            // The existence check runs only when overwriting is refused; 608 is raised if the item
+            // is already there.
+            exists = !overwrite;
+            if (exists) {
+                exists = await F(bucket.K(), item.K());
+            }
+
+            if (exists) throw new ApiException(608, "Item with the same name already exists.");
+            
+            //ensure that the bucket is cached
+            await ResolveBucketIdAsync(bucket.K(), bucket);
+            
+            await H(bucket.K(), item.K());
+        }
+    }
+}

@@ -1,0 +1,1239 @@
+namespace CloudStorage {
+	using System;
+	using System.Collections;
+	using System.Timers;
+	using System.Web;
+	using System.Net.Sockets;
+
+	/// <summary>Represents an X.509 certificate.</summary>
+	internal sealed class Certificate2 : CloneableBase, IStoreDescriptor, IDisposable
+	{
+
+		string[] IStoreDescriptor.GetDescriptiveProps()
+		{
+			string[] props = { "StoreType", "Store", "StorePassword", "Subject" };
+			return props;
+		}
+		bool IStoreDescriptor.GetShouldSerialize()
+		{
+			return true;
+		}
+		public void Dispose() {
+			if (certStore != null) {
+				certStore.wj();
+				certStore.Dispose();
+				certStore = null;
+			}
+		}
+
+
+		internal static int[] KeyUsageBits = new int[] { 128, 64, 32, 16, 8, 4, 2, 1 };
+		internal static string[] KeyUsageNames = new string[] { "Digital Signatures" , "Key Authentication", "Key Encryption", "Data Encryption", "Key Agreement", "Certificate Signing", "Key Signing", "Encryption Only" };
+		private byte[] encodedCert = Constants.j;
+		private byte[] storeBytes = ByteArrayHelper.pM("MY");
+		private string lastStoreName = "";
+		private string loadedSubject = "";
+		private string storeName = "";
+		private string subject = "";
+
+		private int keyAlgorithm = -1;
+		private int storeType = 0;
+		private CertEntry entry = null;
+		private ObjectList extensions = null;
+		private ICertStore certStore = null;
+
+		private Pkcs12Container pfx = null;
+		private bool editable = false;
+		private bool loaded = false;
+		private int dnFormat = 0;
+		private bool useInternalApi = !StringUtil.X;
+		private bool persistPfxKey = true;
+		private bool loadAnyPfxKey = false;
+		private string thumbprint = "";
+		private string configText = "";
+		private bool initMyCertStore = true;
+
+		#region Constructors
+		public Certificate2()
+		{
+			editable = true;
+			this.entry = new CertEntry();
+		}
+
+		public Certificate2(CertEntry certEntry)
+		{
+			this.entry = certEntry;
+			editable = false;
+		}
+
+		public Certificate2(int type, byte[] storeData, string name, string subjectName, byte[] certData): this(type, storeData, name, subjectName, certData, "")
+		{
+			
+		}
+		public Certificate2(int type, byte[] storeData, string name, string subjectName, byte[] certData, string config) : this()
+		{
+			editable = false;
+
+			if (type == 99)
+			{
+				try
+				{
+					Pkcs12Container container = new Pkcs12Container();
+					container.M(storeData, name);
+					type = container.D();
+					
+					if (container.o() && (container.ks().S() || container.ks().o()))
+					{
+						useInternalApi = true;
+					}
+				}
+				catch (Exception) {
+				}
+			}
+
+			LoadConfig(config, false);
+			Load(type, storeData, name, subjectName, certData);
+		}
+		public Certificate2(int type, byte[] storeData, string name, string subjectName) : this(type, storeData, name, subjectName, Constants.j)
+		{
+		}
+		public Certificate2(int type, byte[] storeData, string name, string subjectName, string config) : this(type, storeData, name, subjectName, Constants.j, config)
+		{
+
+		}
+		public Certificate2(int type, string storeData, string name, string subjectName) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j)
+		{
+		}
+
+		public Certificate2(int type, string storeData, string name, string subjectName, string config) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j, config)
+		{
+
+		}
+		public Certificate2(int type, string storeData, string name, byte[] certData) : this(type, ByteArrayHelper.pS(storeData), name, "", certData)
+		{
+		}
+		public Certificate2(int type, byte[] storeData, string name, byte[] certData) : this(type, storeData, name, "", certData)
+		{
+		}
+		public Certificate2(byte[] certData) : this(9, certData, "", "*", Constants.j)
+		{
+		}
+		public Certificate2(string certData) : this(8, ByteArrayHelper.pS(certData), "", "*", Constants.j)
+		{
+		}
+
+		private void LoadConfig(string config, bool reload)
+		{
+			configText = config;
+			if (ByteArrayHelper.pR(config)) return;
+			string[] lines = ByteArrayHelper.J(config, "\n", true, false);
+			for (int index = 0; index < lines.Length; index++)
+			{
+				string line = lines[index];
+				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.jx(line, 0, line.Length - 1);
+				ConfigLine setting = new ConfigLine(line);
+				if (setting.l("PersistPFXKey"))
+				{
+					persistPfxKey = setting.g();
+				}
+				else if (setting.l("UseInternalSecurityAPI"))
+				{
+					useInternalApi = setting.g();
+				}
+				else if (setting.l("DNFormat"))
+				{
+					dnFormat = setting.W();
+				}
+				else if (setting.l("InitMyCertStore"))
+				{
+					initMyCertStore = setting.g();
+				}
+				else if (setting.l("Thumbprint"))
+				{
+					thumbprint = setting.H();
+				}
+				else if (setting.l("LoadAnyPFXKey"))
+				{
+					loadAnyPfxKey = setting.g();
+				}
+				else
+				{
+					throw new ServiceException(202, "Unknown config property name \"" + setting.K() + "\".");
+				}
+			}
+			if (reload) Load(this.storeType, storeBytes, storeName, subject, encodedCert);
+		}
+
+		private void Load(int type, byte[] storeData, string name, string subjectName, byte[] certData)
+		{
+			this.storeType = type;
+			storeBytes = ByteArrayHelper.b(storeData);
+			storeName = name;
+			subject = subjectName;
+			encodedCert = ByteArrayHelper.b(certData);
+			this.lastStoreName = name;
+			this.CreateStore();
+			if ((Object)thumbprint != null && thumbprint.Length > 0)
+			{
+				this.entry = certStore.sz(thumbprint);
+			}
+			else
+			{
+				this.entry = certStore.yy(subjectName, certData);
+			}
+			if (initMyCertStore && type != 0 && !(type == 1))
+			{
+				pfx = new Pkcs12Container();
+				pfx.M(storeData, name);
+				pfx.S(subjectName);
+				if (loadAnyPfxKey) pfx.kR();
+			}
+			loadedSubject = subjectName;
+			loaded = true;
+		}
+		private void CreateStore()
+		{
+			if (this.storeType == 11 || this.storeType == 12)
+			{
+				certStore = new StoreHelper();
+			}
+			else if (!UseInternalApi())
+			{
+				certStore = new FileCertStore();
+				((FileCertStore)certStore).J(persistPfxKey);
+				if (StringUtil.pki)
+				{
+					if (this.storeType == 3 || this.storeType == 2)
+					{
+						SmartCardStore smartCard = new SmartCardStore(loadAnyPfxKey);
+						smartCard.Aj(this.storeType, storeBytes, storeName);
+					}
+				}
+			}
+			else
+			{
+				if (this.storeType == 0 || this.storeType == 1)
+				{
+					certStore = new MemoryCertStore();
+				}
+				else if (this.storeType >= 6)
+				{
+					certStore = new NativeCertStore();
+				}
+				else if (this.storeType == 3 || this.storeType == 2)
+				{
+					certStore = new SmartCardStore(loadAnyPfxKey);
+				}
+				else
+				{
+					throw new ServiceException(271, "Store type not supported.");
+				}
+			}
+			certStore.Aj(this.storeType, storeBytes, storeName);
+		}
+		#endregion
+		#region Instance Methods
+		public CertEntry GetEntry()
+		{
+			return this.entry;
+		}
+
+		public void SaveKey()
+		{
+			if (this.entry != null)
+			{
+				certStore.wk(this.entry.n());
+			}
+		}
+		public ICertStore GetStore()
+		{
+			return certStore;
+		}
+
+		/// <summary>Returns a list of certificate store values.</summary>
+		public Hashtable GetStoreAttributes()
+		{
+			return certStore == null ? new Hashtable() : certStore.wh();
+		}
+
+		public bool CanEdit()
+		{
+			return editable;
+		}
+		public void SetEditable(bool value)
+		{
+			editable = value;
+		}
+		public byte[] GetStoreBytes()
+		{
+			return storeBytes;
+		}
+		public string GetStoreName()
+		{
+			return storeName;
+		}
+		public int GetStoreType()
+		{
+			return this.storeType;
+		}
+		public void SetStoreType(int type)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			this.storeType = type;
+		}
+
+		public void SetStoreBytes(byte[] data)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			storeBytes = ByteArrayHelper.b(data);
+		}
+		public void SetStoreBytesRange(byte[] data, int offset, int length)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			storeBytes = ByteArrayHelper.x(data, offset, length);
+		}
+		public void SetStoreName(string name)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			storeName = name;
+			this.lastStoreName = name;
+			this.CreateStore();
+		}
+
+		public void SetPassword(string value)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			subject = value;
+			if (certStore == null)
+			{
+				this.CreateStore();
+			}
+			this.entry = certStore.yy(value, encodedCert);
+			loaded = true;
+		}
+
+		public void SetKeyBytes(byte[] data)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			encodedCert = ByteArrayHelper.b(data);
+			this.entry = certStore.yy(subject, data);
+			loaded = true;
+		}
+
+		public void SetKeyBytesRange(byte[] data, int offset, int length)
+		{
+			if (loaded)
+			{
+				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
+			}
+			encodedCert = ByteArrayHelper.x(data, offset, length);
+			this.entry = certStore.yy(subject, encodedCert);
+			loaded = true;
+		}
+		public Pkcs12Container ExportPfx()
+		{
+			if (pfx == null)
+			{
+				pfx = new Pkcs12Container();
+				if (certStore is FileCertStore)
+				{
+					FileCertStore fileStore = (FileCertStore)certStore;
+					try
+					{
+						byte[] data = fileStore.wO(storeName);
+						pfx.M(data, storeName);
+						pfx.S(subject);
+						return pfx;
+					}
+					catch (Exception)
+					{
+						// Fail so that next method can be used
+					}
+				}
+				if (certStore is MemoryCertStore)
+				{
+
+					MemoryCertStore memoryStore = (MemoryCertStore)certStore;
+					try
+					{
+						byte[] data = memoryStore.wO(storeName);
+						pfx.M(data, storeName);
+						pfx.S(subject);
+						return pfx;
+					}
+					catch (Exception)
+					{
+						//Nop
+					}
+				}
+				pfx = null;
+				throw new ServiceException(288, "Cannot export certificate.");
+			}
+			else
+			{
+				return pfx;
+			}
+		}
+		public Certificate2[] GetChainFromFile(string file)
+		{
+			if (certStore is FileCertStore)
+			{
+				return GetChain();
+			}
+			else if (pfx == null)
+			{
+				return GetChain();
+			}
+			else
+			{
+				try
+				{
+					string pem = "";
+					ObjectList chain = new ObjectList();
+					ObjectList items = pfx.kD();
+					for (int index = 0; index < items.Count; index++)
+					{
+						pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)items[index]).X.X.p(), "CERTIFICATE"));
+					}
+					if (!ByteArrayHelper.pR(file))
+					{
+						Pkcs12Container extra = new Pkcs12Container();
+						extra.n(file);
+						ObjectList extraItems = extra.kD();
+						for (int index = 0; index < extraItems.Count; index++)
+						{
+							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).X.X.p(), "CERTIFICATE"));
+						}
+					}
+					CertHelper.H(this, pem, chain);
+					return (Certificate2[])chain.ToArray(typeof(Certificate2));
+				}
+				catch (Exception ex)
+				{
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+				}
+			}
+		}
+
+		public Certificate2[] GetChain()
+		{
+			if (certStore == null)
+			{
+				//
+				// If certificate is obtained from file or memory there is no chain associated with it.  If, however, it is from a store,
+				// there should not typically be any chain in this form unless the client imports PKCS#7 certificate chains instead of
+				// simple X509 certificates.
+				//
+				return null;
+			}
+			else
+			{
+				try
+				{
+					return certStore.wu(this.entry.n());
+				}
+				catch (Exception ex)
+				{
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+				}
+			}
+		}
+		public byte[] GetExportBytes()
+		{
+			if (CertHelper.pui != 1) return GetCertBytes(); else return GetPemBytes();
+		}
+		public byte[] GetCertBytes()
+		{
+			if (encodedCert == null || encodedCert.Length == 0)
+			{
+				byte[] raw = GetRawBytes();
+				if (this.storeType == 13 || this.storeType == 10)
+				{
+					encodedCert = raw;
+				}
+				else if (raw.Length != 0)
+				{
+					encodedCert = ByteArrayHelper.b(raw, "CERTIFICATE");
+				}
+			}
+			return encodedCert;
+		}
+		public byte[] ExportChainBytes()
+		{
+			Certificate2[] chain = GetChain();
+			ByteStream stream = StoreHelper.v();
+			for (int index = 0; index < chain.Length; index++)
+			{
+				Certificate2 cert = chain[index];
+				byte[] raw = cert.GetRawBytes();
+				StoreHelper.M(stream, raw);
+			}
+			return stream.p();
+		}
+
+		public byte[] GetPemBytes()
+		{
+			return GetEncodedBytes(true);
+		}
+		public byte[] GetEncodedBytes(bool includePrivateKey)
+		{
+			if (this.entry == null)
+			{
+				return Constants.j;
+			}
+			else
+			{
+				byte[] raw = GetRawBytes();
+
+				string xml = "";
+				if (this.entry.fJ() || GetSubjectName() == "")
+				{
+					if (includePrivateKey) xml = GetPrivateKeyXml();
+					if (ByteArrayHelper.pR(xml)) xml = GetPublicKeyXml();
+				}
+				else
+				{
+					xml = "<X509Data><X509Certificate>";
+					xml += ByteArrayHelper.pl(ByteArrayHelper.C(raw, 0, raw.Length, true, 72));
+					xml += "</X509Certificate></X509Data>";
+				}
+				return ByteArrayHelper.pM(xml);
+			}
+		}
+
+		public byte[] GetRawBytes()
+		{
+			if (this.entry == null)
+			{
+				return Constants.j;
+			}
+			else
+			{
+				return this.entry.q();
+			}
+		}
+
+
+		public string GetSubjectAltNames()
+		{
+			string names = "";
+			byte[] value = this.GetExtension("2.5.29.17");
+			if (value != null && value.Length != 0)
+			{
+				AltNameList altNames = new AltNameList();
+				altNames.H(value);
+				for (int index = 0; index < altNames.v(); index++)
+				{
+					GeneralName name = (GeneralName)altNames.e(index);
+					if ((object)name.x != null)
+					{
+						if (names.Length > 0)
+						{
+							names += ", ";
+						}
+
+						names += name.x;
+					}
+				}
+			}
+			return names;
+		}
+		public string GetSubjectAltNamesDecoded()
+		{
+			byte[] value = this.GetExtension("2.5.29.17");
+			if (value != null && value.Length != 0)
+			{
+				return CertHelper.eu(value);
+			}
+			else return "";
+		}
+
+		public void SetSubjectAltNames(string names)
+		{
+			AltNameList altNames = CertHelper.ea(names);
+			this.SetExtension("2.5.29.17", altNames.p());
+		}
+		public byte[] GetExtension(string oid)
+		{
+			byte[] value = Constants.j;
+			if (extensions == null)
+			{
+				this.GetExtensions();
+			}
+			if (extensions != null)
+			{
+				for (int index = 0; index < extensions.Count; index++)
+				{
+					CertExtension extension = (CertExtension)extensions[index];
+					if (oid.Equals(extension.GetName()))
+					{
+						value = extension.GetValue();
+						break;
+					}
+				}
+			}
+			return value;
+		}
+		public void SetExtension(string oid, byte[] value)
+		{
+			if (!editable)
+			{
+				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
+			}
+			if (extensions == null)
+			{
+				this.GetExtensions();
+			}
+			if (extensions != null)
+			{
+				for (int index = 0; index < extensions.Count; index++)
+				{
+					CertExtension extension = (CertExtension)extensions[index];
+					if (oid.Equals(extension.GetName()))
+					{
+						extension.SetValue(value);
+						return;
+					}
+				}
+				extensions.Add(new CertExtension(oid, ByteArrayHelper.b(value), false));
+			}
+		}
+
+		public ObjectList GetExtensions()
+		{
+			if (extensions == null && this.entry != null)
+			{
+				extensions = this.entry.e();
+			}
+			return extensions;
+		}
+		public ObjectList GetCrlUrls()
+		{
+			ObjectList urls = new ObjectList();
+			byte[] value = this.GetExtension("2.5.29.31");
+			if (value.Length == 0) return urls;
+			Asn1Node root = new Asn1Node(value);
+			root.Xy();
+			for (int index = 0; index < root.Xm(); index++)
+			{
+				Asn1Node point = root.Xd(index);
+				for (int field = 0; field < point.Xm(); field++)
+				{
+					Asn1Node node = point.Xd(field);
+					if (node.a() == 160)
+					{
+						Asn1Node name = node.Xd(0);
+						if (name.a() == 160)
+						{
+							Asn1Node fullName = name;
+							for (int nameIndex = 0; nameIndex < fullName.Xm(); nameIndex++)
+							{
+								urls.Add(ByteArrayHelper.pl(fullName.Xd(nameIndex).n(0)));
+							}
+						}
+					}
+				}
+			}
+			return urls;
+		}
+		public ObjectList GetAuthorityInfoAccess()
+		{
+			ObjectList access = new ObjectList();
+			byte[] value = this.GetExtension("1.3.6.1.5.5.7.1.1");
+			if (value != null && value.Length != 0)
+			{
+				Asn1Node root = new Asn1Node(value);
+				root.Xy();
+				for (int index = 0; index < root.Xm(); index++)
+				{
+					Asn1Node description = root.Xd(index);
+					string method = description.Xd(0).Xa();
+					GeneralName location = new GeneralName();
+					location.H(description.Xd(1).C);
+					access.Add(method);
+					access.Add(location);
+				}
+			}
+			return access;
+		}
+
+		public string GetExtendedKeyUsage()
+		{
+			byte[] value = this.GetExtension("2.5.29.37");
+			return CertHelper.tQ(value);
+		}
+
+		public void SetExtendedKeyUsage(string usage)
+		{
+			if (!editable)
+			{
+				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
+			}
+			this.SetExtension("2.5.29.37", CertHelper.tX(usage));
+		}
+
+		public string GetIssuer()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.Y();
+			}
+		}
+		public string GetNotBefore()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.D();
+			}
+		}
+		public string GetNotAfter()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.r();
+			}
+		}
+
+		public int CheckValidity()
+		{
+			System.DateTime now = DateValue.ParseDate(DateValue.FormatNow("dd-MMM-yyyy HH:mm:ss"));
+			System.DateTime notBefore = DateValue.ParseDate(GetNotBefore());
+			System.DateTime notAfter = DateValue.ParseDate(GetNotAfter());
+			if (now.CompareTo(notBefore) < 0)
+			{
+				return -1;
+			}
+			else if (now.CompareTo(notAfter) > 0)
+			{
+				return 1;
+			}
+			else
+			{
+				return 0;
+			}
+		}
+		public string GetSubjectName()
+		{
+			if (this.entry == null)
+			{
+				return subject;
+			}
+			else
+			{
+				if (dnFormat == 1)
+				{
+					return this.entry.J();
+				}
+				return this.entry.U();
+			}
+		}
+		public string GetIssuerName()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				if (dnFormat == 1)
+				{
+					return this.entry.C();
+				}
+				return this.entry.T();
+			}
+		}
+		public string GetContainerName()
+		{
+			if (certStore == null)
+			{
+				return "";
+			}
+			else
+			{
+				return certStore.wd(this.entry.n());
+			}
+		}
+		public bool HasPrivateKey()
+		{
+			if (certStore == null)
+			{
+				return false;
+			}
+			else
+			{
+				return certStore.wG(this.entry.n());
+			}
+		}
+
+		public string GetPrivateKeyString()
+		{
+			if (CertHelper.pui != 1) return GetPrivateKeyBlob(); else return GetPrivateKeyXml();
+		}
+		public string GetPublicKeyString()
+		{
+			if (CertHelper.pui != 1) return GetPublicKeyBlob(); else return GetPublicKeyXml();
+		}
+
+		public string GetPrivateKeyBlob()
+		{
+			if (certStore == null)
+			{
+				return "";
+			}
+			else
+			{
+				return certStore.wy(this.entry.n());
+			}
+		}
+		public string GetPublicKeyBlob()
+		{
+			if (certStore == null)
+			{
+				return "";
+			}
+			else
+			{
+				return certStore.yd(subject, encodedCert);
+			}
+		}
+
+		public string GetPrivateKeyXml()
+		{
+			if (certStore == null || !this.HasPrivateKey())
+			{
+				return "";
+			}
+			else
+			{
+				return CertHelper.F(this, true);
+			}
+		}
+		public string GetPublicKeyXml()
+		{
+			if (certStore == null)
+			{
+				return "";
+			}
+			else
+			{
+				return CertHelper.F(this, false);
+			}
+		}
+
+		public int GetKeyAlgorithm()
+		{
+			if (certStore == null)
+			{
+				return 0;
+			}
+			else
+			{
+				if (keyAlgorithm == -1)
+				{
+					keyAlgorithm = certStore.wi();
+					if (keyAlgorithm == -1)
+					{
+						string name = GetKeyAlgorithmName();
+						if ((Object)name == null || name.Length == 0)
+						{
+							keyAlgorithm = 0;
+						}
+						else
+						{
+							if (name.Equals("RSA_RSA"))
+							{
+								keyAlgorithm = 1;
+							}
+							else if (name.Equals("X957_DSA"))
+							{
+								keyAlgorithm = 2;
+							}
+							else if (name.Equals("IdEcPublicKey"))
+							{
+								keyAlgorithm = 3;
+							}
+							else if (name.Equals("EdDSA"))
+							{
+								keyAlgorithm = 4;
+							}
+							else
+							{
+								keyAlgorithm = 255;
+							}
+						}
+					}
+				}
+				return keyAlgorithm;
+			}
+		}
+		public string GetKeyAlgorithmName()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.W();
+			}
+		}
+
+		public void SetFriendlyName(string name)
+		{
+			if (!editable)
+			{
+				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
+			}
+			if (this.entry != null)
+			{
+				this.entry.M(name);
+			}
+		}
+
+		public int GetKeyLength()
+		{
+			if (this.entry == null)
+			{
+				return 0;
+			}
+			else
+			{
+				return this.entry.I();
+			}
+		}
+		public string GetSignatureAlgorithm()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.x();
+			}
+		}
+		public string GetHashAlgorithm()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.a();
+			}
+		}
+
+		public string GetSerialHex()
+		{
+			return this.entry.H();
+		}
+		public string GetVersionText()
+		{
+			return this.entry.o();
+		}
+		public string GetKeyUsageText()
+		{
+			return this.entry.v();
+		}
+
+		public string GetKeyUsageNames()
+		{
+			return CertHelper.tb(this.GetKeyUsageBits());
+		}
+
+		public void SetKeyUsageNames(string names)
+		{
+			if (!editable)
+			{
+				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
+			}
+			this.SetKeyUsageBits(CertHelper.tw(names));
+		}
+		public int GetKeyUsageBits()
+		{
+			byte[] value = this.GetExtension("2.5.29.15");
+			if (value == null || value.Length == 0)
+			{
+				return 0;
+			}
+			else
+			{
+				KeyUsageBitString usage = new KeyUsageBitString();
+				usage.H(value);
+				int bits = ByteArrayHelper.K(usage.g, 0, usage.g.Length);
+				return bits & 255;
+			}
+		}
+		public void SetKeyUsageBits(int bits)
+		{
+			if (!editable)
+			{
+				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
+			}
+			if (bits > 0)
+			{
+				KeyUsageBitString usage = new KeyUsageBitString();
+				usage.g = ByteArrayHelper.S(bits, 2);
+				this.SetExtension("2.5.29.15", usage.p());
+			}
+			else
+			{
+				if (extensions == null)
+				{
+					this.GetExtensions();
+				}
+				if (extensions != null)
+				{
+					for (int index = 0; index < extensions.Count; index++)
+					{
+						CertExtension extension = (CertExtension)extensions[index];
+						if ("2.5.29.15".Equals(extension.GetName()))
+						{
+							extensions.J(index);
+							break;
+						}
+					}
+				}
+			}
+		}
+
+		public string GetIssuerHash()
+		{
+			if (this.entry == null)
+			{
+				return "";
+			}
+			else
+			{
+				return this.entry.Z();
+			}
+		}
+
+		public PrivateKeyInfo GetPrivateKey()
+		{
+			if (certStore == null)
+			{
+				return null;
+			}
+			else
+			{
+				return certStore.wA(this.entry.n());
+			}
+		}
+		public PublicKeyInfo GetPublicKey()
+		{
+			if (certStore == null)
+			{
+				return null;
+			}
+			else
+			{
+				return certStore.yG(subject, encodedCert);
+			}
+		}
+		public System.IntPtr GetNativeHandle()
+		{
+			if (certStore == null)
+			{
+				return System.IntPtr.Zero;
+			}
+			else
+			{
+				return certStore.wR();
+			}
+		}
+
+		/// <summary>MD5 hash of public key.</summary>
+		public string GetMd5Thumbprint()
+		{
+			return this.GetFingerprint("MD5");
+		}
+
+		/// <summary>SHA1 hash of public key.</summary>
+		public string GetSha1Thumbprint()
+		{
+			return this.GetFingerprint("SHA1");
+		}
+
+		/// <summary>SHA256 hash of public key.</summary>
+		public string GetSha256Thumbprint()
+		{
+			return this.GetFingerprint("SHA256");
+		}
+
+		public string GetFingerprint(string algorithm)
+		{
+			string fingerprint = "";
+			try
+			{
+				SshWriter writer = new SshWriter();
+				PublicKeyInfo publicKey = this.GetPublicKey();
+				if (publicKey == null && GetPublicKeyBlob().Length > 0)
+				{
+					Certificate2 blobCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+					publicKey = blobCert.GetPublicKey();
+				}
+				if (publicKey != null)
+				{
+					if (GetKeyAlgorithm() == 1)
+					{
+						RsaPublicKey rsaKey = (RsaPublicKey)publicKey;
+						if (rsaKey == null && GetPublicKeyBlob().Length > 0)
+						{
+							Certificate2 rsaCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+							rsaKey = (RsaPublicKey)(rsaCert.GetPublicKey());
+						}
+						if (rsaKey != null)
+						{
+							writer.fG("ssh-rsa");
+							writer.fv(rsaKey.Nu().C());
+							writer.fv(rsaKey.Nd().C());
+						}
+					}
+					else if (GetKeyAlgorithm() == 2)
+					{
+						DsaPublicKey dsaKey = (DsaPublicKey)publicKey;
+						if (dsaKey != null)
+						{
+							writer.fG("");
+							writer.fv(dsaKey.Ni().NL().C());
+							writer.fv(dsaKey.Ni().Nj().C());
+							writer.fv(dsaKey.Ni().Nh().C());
+							writer.fv(dsaKey.Nf().C());
+						}
+					}
+					else if (GetKeyAlgorithm() == 3)
+					{
+						EcPublicKey ecKey = (EcPublicKey)publicKey;
+						if (ecKey != null)
+						{
+							SshKeyBlob ecBlob = new SshKeyBlob();
+							ecBlob.pfw = EcCurveHelper.v(ecKey.wB());
+							ecBlob.u = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().C()), ecBlob.r());
+							ecBlob.D = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().l()), ecBlob.r());
+							string curveName = EcCurveHelper.r(ecBlob.pfw);
+							writer.fG("ecdsa-sha2-" + curveName);
+							writer.fG(curveName);
+							writer.fv(ecBlob.W(false));
+						}
+					}
+					else if (GetKeyAlgorithm() == 4)
+					{
+						EdPublicKey edKey = (EdPublicKey)publicKey;
+						if (edKey != null)
+						{
+							SshKeyBlob edBlob = new SshKeyBlob();
+							edBlob.pfw = edKey.C().x();
+							edBlob.s = edKey.q();
+							if (edBlob.pfw == 3)
+							{
+								writer.fG("ssh-ed25519");
+							}
+							else
+							{
+								writer.fG("ssh-ed448");
+							}
+							writer.fv(edBlob.s);
+						}
+					}
+				}
+				if (writer.S() > 0)
+				{
+					byte[] blob = writer.K();
+
+					int hashType;
+					// hash alg
+					if (ByteArrayHelper.ea(algorithm, "SHA1")) hashType = 7;
+					else if (ByteArrayHelper.ea(algorithm, "SHA256")) hashType = 15;
+					else hashType = 6;
+					byte[] hex = ByteArrayHelper.J(8, ByteArrayHelper.J(hashType, blob));
+					int position = 0;
+					while (position < hex.Length)
+					{
+						fingerprint += ((char)hex[position++]).ToString();
+						fingerprint += ((char)hex[position++]).ToString();
+						if (position < hex.Length)
+						{
+							fingerprint += ":";
+						}
+					}
+				}
+			}
+			catch (ServiceException)
+			{
+				// Shouldn't be thrown but is in case
+			}
+			return fingerprint;
+		}
+
+		public bool HasKeyMaterial()
+		{
+			return this.entry != null && this.entry.fJ();
+		}
+
+		public string GetSubjectCommonName()
+		{
+			Pkcs12Container container = new Pkcs12Container();
+			container.M(storeBytes, storeName);
+			container.S(subject);
+
+			if (container.q() != null) return container.q().X.X.n.M.R.v.H;
+			return "";
+		}
+
+		public string GetIssuerCommonName()
+		{
+			Pkcs12Container container = new Pkcs12Container();
+			container.M(storeBytes, storeName);
+			container.S(subject);
+
+			if (container.q() != null) return container.q().X.X.n.R.v.H;
+			return "";
+		}
+		public bool UseInternalApi()
+		{
+			return useInternalApi || !StringUtil.X;
+		}
+
+		public bool IsSmartCard()
+		{
+			return this.storeType == 20;
+		}
+		public override object Clone()
+		{
+			return this.MemberwiseClone();
+		}
+		#endregion
+	};
+}

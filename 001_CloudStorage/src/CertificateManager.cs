@@ -1,0 +1,1565 @@
+using System;
+using System.IO;
+using System.Collections;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using System.Security.Cryptography;
+using System.Threading.Tasks;
+using Microsoft.Win32;
+
+namespace CloudStorage {
+
+internal sealed class CertificateManager: CharsetHolder {
+
+	private event nsoftware.Sys.Internal.Public.WinSSL.StoreEnumCallbackDelegate storeEnumCallback;
+
+	private CertificateHandle certificate = new CertificateHandle();
+	private ObjectList2 certExtensions = new ObjectList2();
+	private ObjectList2 customExtensions = new ObjectList2();
+	private int keyLength = 2048;
+	private int importCertAction = 3;
+	private int importCertStoreType = 99;
+	private int keyType = 0;
+	private int publicExponent = 0;
+	private int storeType = 0;
+	private int validityTime = 365;
+	private int validityOffset = 0;
+	private string certComment = "";
+	private string auxiliaryName = "";
+	private string hashedPassword = "";
+	private string signatureAlgorithm = "SHA256";
+	private string publicKeyAlgorithm = "";
+	private string password = "";
+	private string csp = "Microsoft Base Cryptographic Provider v1.0";
+	private bool replaceKey = false;
+	private byte[] storeContent = StringUtil2.Vo("MY");
+	private byte[] exportedContent = CharsetHolder.awa;
+	private bool encodeExportedCert = false;
+	private string caCertFilePaths = "/etc/ssl/ca-bundle.pem;/etc/pki/tls/certs/ca-bundle.crt;/etc/ssl/certs/ca-certificates.crt;/etc/pki/tls/cacert.pem";
+	private StringWriter listOutput = null;
+	private CertificateEventListener listener = null;
+	private string requestSubjectAltNames = "";
+	private int requestUsageFlags = 0;
+	private string requestExtendedKeyUsage = "";
+	public bool useInternalSecurityApi = false;
+	private string exportFormat = "PFX";
+	private string outputFormat = "PEM";
+	private bool exportPrivateKey = true;
+	private bool jwkExportX5c = false;
+	private CertificateContainer keys = new CertificateContainer();
+	private int logLevel = 1;
+	private bool searchMachineStore = true;
+	private Pkcs11Provider pkcs11 = null;
+
+	private static Hashtable storeCache = new Hashtable();
+
+	private sealed class KeyCacheEntry {
+		public SystemCertStore Store;
+		public long Timestamp;
+	}
+
+	internal bool IsSystemStoreAvailable() {
+		return CharsetHolder.awh && (!useInternalSecurityApi);
+	}
+
+	private void init_callbacks() {
+		storeEnumCallback = new nsoftware.Sys.Internal.Public.WinSSL.StoreEnumCallbackDelegate(OnStoreEnumerated);
+	}
+
+	internal CertificateManager (object sender, object owner) : this(sender, owner, false) { }
+	internal CertificateManager(object sender, object owner, bool direct) : base(owner) {
+		if (sender is CertificateEventListener)
+			listener = (CertificateEventListener)sender;
+
+		useInternalSecurityApi = direct;
+		if (!direct)
+			init_callbacks();
+
+		ResetDefaults();
+	}
+
+	internal ObjectList2 GetChainCertificates() { return certExtensions; }
+	internal CertificateHandle GetCertificate() { return certificate; }
+	internal void SetCertificate(CertificateHandle v) {
+		certificate = v;
+		if (v != null)
+			certExtensions = v.pq();
+	}
+	internal void SetStoreType(int v) {
+		storeType = v;
+	}
+	internal int GetStoreType() {
+		return storeType;
+	}
+	internal void SetStoreContent(byte[] v) {
+		SetStoreContentRange(v, 0, v.Length);
+	}
+	internal void SetStoreContentRange(byte[] v, int w, int x) {
+		storeContent = StringUtil2.U(v, w, x);
+	}
+	internal byte[] GetStoreContent() {
+		return storeContent;
+	}
+	internal void SetPassword (string v) {
+		password = v;
+	}
+	internal string GetPassword() {
+		return password;
+	}
+	internal int GetValidityTime() {
+		return validityTime;
+	}
+	internal void SetValidityTime(int v) {
+		validityTime = v;
+	}
+	internal int GetKeyLength() {
+		return keyLength;
+	}
+	internal void SetKeyLength(int v) {
+		this.keyLength = v;
+	}
+	internal int GetKeyType() {
+		return keyType;
+	}
+	internal void SetKeyType(int v) {
+		if (v != 2 && v != 1)
+			throw new ApiException(202, "KeyType must be either 1 or 2.");
+		keyType = v;
+	}
+	internal string GetCsp() {
+		return csp;
+	}
+	internal void SetCsp(string v) {
+		csp = v;
+	}
+	internal void SetHashedPassword(string v) {
+		if (v == null)
+			v = "";
+
+		hashedPassword = StringUtil2.S(8, v);
+	}
+	internal void SetSignatureAlgorithm(string v) {
+		signatureAlgorithm = v != null ? v : "";
+	}
+	internal string GetSignatureAlgorithm() {
+		return signatureAlgorithm;
+	}
+	internal void SetPublicKeyAlgorithm(string v) {
+		publicKeyAlgorithm = v != null ? v : "";
+	}
+	internal string GetPublicKeyAlgorithm() {
+		return publicKeyAlgorithm;
+	}
+	internal void SetCaCertFilePaths(string v) {
+		caCertFilePaths = v;
+	}
+	internal string GetExportFormat() {
+		return exportFormat;
+	}
+	internal void SetExportFormat(string v) {
+		exportFormat = v;
+	}
+	internal bool GetExportPrivateKey() {
+		return exportPrivateKey;
+	}
+	internal void SetExportPrivateKey(bool v) {
+		exportPrivateKey = v;
+	}
+	internal byte[] GetExportedContent() {
+		return exportedContent;
+	}
+	internal string GetOutputFormatName() {
+		if (StringUtil2.my(outputFormat, "OpenSSHPublicKey"))
+			return "OpenSSH";
+		return outputFormat;
+	}
+
+	protected internal override async Task<string> ProcessCommandAsync(CommandRequest coll)
+	{
+		if (coll.H("CertValidityTime")) {
+			if (coll.a()) return GetValidityTime().ToString();
+			SetValidityTime(coll.J());
+		} else if (coll.H("CertValidityOffset")) {
+			if (coll.a()) return validityOffset.ToString();
+			this.validityOffset = coll.J();
+		} else if (coll.H("CertKeyLength")) {
+			if (coll.a()) return GetKeyLength().ToString();
+			SetKeyLength(coll.J());
+		} else if (coll.H("CSP")) {
+			if (coll.a()) return GetCsp();
+			SetCsp(coll.U());
+		} else if (coll.H("CertKeyType")) {
+			if (coll.a()) return GetKeyType().ToString();
+			SetKeyType(coll.J());
+		} else if (coll.H("CertFriendlyName")) {
+			if (coll.a()) return (certificate != null) ? certificate.pU() : "";
+		} else if (coll.H("CertificateOutputFormat")) {
+			if (coll.a()) return outputFormat;
+			outputFormat = coll.e();
+		} else if (coll.H("ExportFormat")) {
+			if (coll.a()) return exportFormat;
+			SetExportFormat(coll.e());
+			// Changing the export format turns private-key export back on.
+			exportPrivateKey = true;
+		} else if (coll.H("CertComment")) {
+			if (coll.a()) return certComment;
+			this.certComment = coll.U();
+		} else if (coll.H("ImportCertAction")) {
+			if (coll.a()) return importCertAction.ToString();
+			importCertAction = coll.J();
+		} else if (coll.H("CertSignatureAlgorithm")) {
+			if (coll.a()) return GetSignatureAlgorithm();
+			SetSignatureAlgorithm(coll.U());
+		} else if (coll.H("CertPublicKeyAlgorithm")) {
+			if (coll.a()) return GetPublicKeyAlgorithm();
+			SetPublicKeyAlgorithm(coll.U());
+		} else if (coll.H("ReplaceKey")) {
+			if (coll.a()) return replaceKey.ToString();
+			replaceKey = coll.T();
+		} else if (coll.H("KeyFormat")) {
+			if (coll.a()) return ChainValidator.fkx.ToString();
+			// KeyFormat is stored in a static field, so setting it affects every instance.
+			ChainValidator.fkx = coll.J();
+		} else if (coll.H("RequestSubjectAltNames")) {
+			if (coll.a()) return requestSubjectAltNames;
+			requestSubjectAltNames = coll.e();
+		} else if (coll.H("RequestUsageFlags")) {
+			if (coll.a()) return (requestUsageFlags).ToString();
+			this.requestUsageFlags = coll.J();
+		} else if (coll.H("RequestExtendedKeyUsage")) {
+			if (coll.a()) return this.requestExtendedKeyUsage;
+			this.requestExtendedKeyUsage = coll.e();
+		} else if (coll.H("CertUsageFlags")) {
+			if (coll.a()) {
+				// With a certificate loaded, usage is read from and written to it. Without one,
+				// the value lives in the pending custom extension list under the key-usage OID
+				// 2.5.29.15.
+				var usage_bytes = certificate != null ? certificate.S("2.5.29.15") : GetExtension("2.5.29.15");
+				return ChainValidator.QQ(usage_bytes).ToString();
+			}
+
+			if (certificate != null) {
+				var state = certificate.o();
+				try {
+					// The certificate's writable state is switched on only for this edit and
+					// restored in finally, so a failed setter does not leave it editable.
+					certificate.C(true);
+					certificate.g(coll.J());
+				} finally {
+					certificate.C(state);
+				}
+			} else {
+				byte[] smime;
+				// A value of zero removes the pending key-usage extension instead of encoding an
+				// empty bit string.
+				if (coll.J() == 0) {
+					smime = null;
+				} else {
+					var writer = new DerEncoder();
+					// The flags are encoded into a DER value two bytes wide.
+					writer.j = StringUtil2.C(coll.J(), 2);
+					smime = writer.b();
+				}
+				SetExtension("2.5.29.15", smime);
+			}
+		} else if (coll.H("CertUsage")) {
+			if (coll.a()) {
+				var usage_bytes = this.certificate != null ? this.certificate.S("2.5.29.15") : this.GetExtension("2.5.29.15");
+				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
+			}
+
+			if (this.certificate != null) {
+				var state = this.certificate.o();
+				try {
+					this.certificate.C(true);
+					this.certificate.T(coll.U());
+				} finally {
+					this.certificate.C(state);
+				}
+			} else {
+				byte[] smime;
+				// The setter passes a string to the certificate but a number to the pending
+				// extension, so the text value must also parse as an integer when no certificate
+				// is loaded.
+				if (coll.J() == 0) {
+					smime = null;
+				} else {
+					var writer = new DerEncoder();
+					writer.j = StringUtil2.C(coll.J(), 2);
+					smime = writer.b();
+				}
+				this.SetExtension("2.5.29.15", smime);
+			}
+		} else if (coll.H("SubjectAltNames") || coll.H("CertSubjectAltNames")) {
+			if (coll.a()) {
+				byte[] v = certificate != null ? certificate.S("2.5.29.17") : GetExtension("2.5.29.17");
+				return (v == null) ? "" : ChainValidator.et(v);
+			}
+			else {
+				if (certificate != null) {
+					var state = certificate.o();
+					try {
+						certificate.C(true);
+						certificate.Y(coll.U());
+					} finally {
+						certificate.C(state);
+					}
+				} else {
+					// An empty value removes the pending SAN extension; SetExtension treats null
+					// as deletion.
+					byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.eb(coll.U()).b();
+					SetExtension("2.5.29.17", smime);
+				}
+			}
+		} else if (coll.H("CertExtendedKeyUsage")) {
+			if (coll.a()) {
+				byte[] data = certificate != null ? certificate.S("2.5.29.37") : GetExtension("2.5.29.37");
+				return ChainValidator.Qv(data);
+			}
+
+			if (certificate != null) {
+				var state = certificate.o();
+				try {
+					certificate.C(true);
+					certificate.o(coll.U());
+				} finally {
+					certificate.C(state);
+				}
+			} else {
+				byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.Qe(coll.U());
+				SetExtension("2.5.29.37", smime);
+			}
+		} else if (coll.H("CertIsGenerated") && coll.a()) {
+			return ((certificate != null) && (certificate.vh())).ToString();
+		} else if (coll.H("ExportedCert")) {
+			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+		} else if (coll.H("SavedCert") && coll.a()) {
+			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+		} else if (coll.H("JWKAlgorithm")) {
+			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
+
+			if (certificate == null)
+				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
+
+			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.e());
+		} else if (coll.H("JWKKeyId")) {
+			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
+
+			if (certificate == null)
+				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
+
+			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.e());
+		} else if (coll.H("JWKKeyOps")) {
+			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
+
+			if (certificate == null)
+				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
+
+			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.e());
+		} else if (coll.H("JWKUse")) {
+			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
+
+			if (certificate == null)
+				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
+
+			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.e());
+		} else if (coll.H("JWKExportX5C")) {
+			if (coll.a()) return Convert.ToString(jwkExportX5c);
+			this.jwkExportX5c = coll.T();
+		} else if (coll.H("CACertFilePaths")) {
+			if (coll.a()) return caCertFilePaths;
+			caCertFilePaths = coll.e();
+		} else if (coll.H("ImportCertFormat") && coll.a()) {
+			return "";
+		} else if (coll.H("CSRKey")) {
+			if (coll.a()) {
+				var key = keys.S("CSRKey");
+				return (key == null) ? "" : ChainValidator.Qh(key);
+			}
+
+			var pk = new PrivateKeyInfo();
+			try {
+				// Parse errors are rethrown as code 202 with the reason attached. A key that
+				// parses but holds only the public part is rejected afterward.
+				ChainValidator.et(pk, coll.e());
+			} catch (Exception ex) {
+				throw new ApiException(202, "Invalid key: " + ApiException.b(ex));
+			}
+
+			if (!pk.dE())
+				throw new ApiException(202, "Invalid key. Private key is required.");
+
+			// Any earlier CSRKey entry is removed first so that the container never holds two keys
+			// under that name.
+			keys.I("CSRKey");
+			pk.D("CSRKey");
+			keys.b(pk);
+		} else if (coll.H("CreatedKey") && coll.a()) {
+			if (!keys.fE()) return "";
+			return ChainValidator.eS(keys.fI(), "") + "\r\n" + ChainValidator.Qy(keys.fI());
+		} else if (coll.H("LogLevel")) {
+			if (coll.a()) return logLevel.ToString();
+			this.logLevel = coll.J();
+		} else if (coll.H("EncodeExportedCert")) {
+			if (coll.a()) return encodeExportedCert.ToString();
+			this.encodeExportedCert = coll.T();
+		} else if (coll.H("ImportCertStoreType")) {
+			if (coll.a()) return importCertStoreType.ToString();
+			importCertStoreType = coll.J();
+		} else if (coll.H("CertCustomExtensionCount")) {
+			if (coll.a()) return customExtensions.C().ToString();
+			int count;
+			customExtensions.Clear();
+			// Setting the count throws away every existing custom extension and replaces them with
+			// that many empty ones; it does not resize the list.
+			for (count = 0; count < coll.J(); count++)
+				customExtensions.Add(new CustomExtension());
+		} else if (coll.H("CertCustomExtensionCritical")) {
+			// Only the upper bound is checked here; a negative index is left to the list itself.
+			if (coll.H() >= customExtensions.C())
+				throw new ApiException(202, "Index out of Extensions boundary");
+
+			var wE = (CustomExtension)customExtensions.C(coll.H());
+			if (coll.a()) return wE.p().ToString();
+			wE.D(coll.T());
+		} else if (coll.H("CertCustomExtensionOID")) {
+			if (coll.H() >= customExtensions.C())
+				throw new ApiException(202, "Index out of Extensions boundary");
+
+			var wE = (CustomExtension)customExtensions.C(coll.H());
+			if (coll.a()) return wE.W();
+			wE.M(coll.e());
+		} else if (coll.H("CertCustomExtensionValue")) {
+			if (coll.H() >= customExtensions.C())
+				throw new ApiException(202, "Index out of Extensions boundary");
+
+			CustomExtension wE = (CustomExtension)customExtensions.C(coll.H());
+			if (coll.a()) return StringUtil2.VW(wE.l());
+			wE.v(StringUtil2.Vx(coll.e()));
+		} else if (coll.H("X509Algorithm") && coll.a()) {
+			if (certificate != null)
+				return certificate.vB();
+		} else if (coll.H("X509SignatureAlgorithm") && coll.a()) {
+			if (certificate != null)
+				return certificate.vG();
+		} else if (coll.H("SearchMachineStore")) {
+			if (coll.a()) return Convert.ToString(searchMachineStore);
+			searchMachineStore = coll.T();
+		} else if (coll.H("PKCS11DllPath")) {
+			if (pkcs11 == null)
+				pkcs11 = new Pkcs11Provider(null, this.awr);
+
+			if (coll.a()) return pkcs11.J();
+			pkcs11.E(coll.e());
+		} else if (coll.H("PKCS11CheckSlotEvent")) {
+			if (pkcs11 == null) return "";
+			return pkcs11.K().ToString();
+		} else if (coll.H("PKCS11ListSlots")) {
+			if (pkcs11 == null) return "";
+			pkcs11.I();
+			string result = "";
+			{
+				List<Equipment> _items = pkcs11.q();
+				var _len = _items.Count;
+				for (var _idx = 0; _idx < _len; _idx++)
+				{ Equipment item = _items[_idx];
+					result += item.Number + ";" + item.Code + ";" + item.Owner + ";" + item.IsActive + ";" + item.Model + ";" + item.Location + ";" + item.SerialNumber + "\r\n";
+				}
+			}
+			return result;
+		} else if (coll.H("PKCS11ParseStore")) {
+			string input = coll.e();
+			var parts = StringUtil2.mf(input, ";");
+			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
+			// parts[1] is indexed.
+			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
+			string resultPath = (string)CollectionUtil.D(certs.U(), "PKCS11_DLL_PATH");
+			int resultId = (int)CollectionUtil.D(certs.U(), "PKCS11_SLOT_ID");
+			return resultPath + ";" + resultId;
+		} else {
+			string resval = await base.ProcessCommandAsync(coll);
+			return resval;
+		}
+		return "";
+	}
+
+	internal async Task LoadCertificateAsync(string sa) {
+		SetCertificate(new CertificateHandle(sa));
+	}
+
+	internal async Task SaveCertificateAsync(string sa) {
+		if (certificate == null)
+			throw new ApiException(272, "A certificate must be specified prior to this operation.");
+
+		string ext = GetOutputFormatName();
+
+		Hashtable ht = new Hashtable();
+		if (StringUtil2.my("JWK", ext))
+			ht.Add("CertAttrs", certificate.U());
+
+		if (certComment.Length > 0)
+			ht.Add("Comment", certComment);
+
+		try {
+			if (StringUtil2.my("P7B", ext))
+				exportedContent = certificate.pc();
+			else
+				exportedContent = ChainValidator.E(certificate.Z(), ext, false, "", ht);
+
+		}
+		catch (ApiException ex) {
+			// Error 292 from the encoder means the format is unknown, and it is reported under the
+			// user-facing setting name.
+			if (ex.U() == 292) {
+				string msg = string.Format("CertificateOutputFormat \"{0}\" not supported.", outputFormat);
+				throw new ApiException(202, msg);
+			}
+
+			throw ex;
+		}
+
+		if (!StringUtil2.VH(sa)) {
+			CertFileStream ipworksssl = null;
+			try {
+				ipworksssl = new CertFileStream(sa);
+				await ipworksssl.S(exportedContent, 0, exportedContent.Length);
+			}
+			catch (ApiException) {
+				// A null stream means the constructor failed, so the error is reported as an open
+				// failure; otherwise the write itself failed.
+				if (ipworksssl == null)
+					throw new ApiException(303, "Cannot open certificate file.");
+				else
+					throw new ApiException(305, "Cannot read from certificate file.");
+			}
+			finally {
+				if (ipworksssl != null)
+					ipworksssl.uy();
+			}
+		}
+	}
+
+	/// <summary>
+	/// Generates a certificate from the current settings; what happens to the result depends on
+	/// storeType: 0 or 1 imports it into the Windows store, 2 writes it to the file named by
+	/// storeContent, and 3 keeps the bytes in storeContent. Any other type throws 702.
+	/// </summary>
+	internal async Task CreateCertificateAsync(string sa, int j) {
+		bool sv_leave_open = useInternalSecurityApi;
+		string algorithm = publicKeyAlgorithm.ToUpper();
+
+		// Ed25519, Ed448 and ECDSA_ keys force the internal API for this call only; the finally
+		// block restores the caller's setting, even when creation fails.
+		if (algorithm.Equals("ED25519") ||
+			algorithm.Equals("ED448") ||
+			algorithm.StartsWith("ECDSA_", StringComparison.Ordinal)) {
+			useInternalSecurityApi = true;
+		}
+
+		try {
+			LogInfo("Creating certificate:" +
+						"\n\tSubject: " + sa +
+						"\n\tSerial Number: " + j +
+						"\n\tValidity Offset: " + validityOffset +
+						"\n\tValidity Time: " + validityTime +
+						"\n\tIssuer: null" +
+						"\n\tCSP: " + csp +
+						"\n\tKey Length: " + keyLength +
+						"\n\tSignature Algorithm: " + signatureAlgorithm +
+						"\n\tPublic Key Algorithm: " + publicKeyAlgorithm);
+			if (storeType == 0 || storeType == 1 || storeType == 2 || storeType == 3) {
+				LogInfo("Creating PFX certificate and setting it to the Certificate property.");
+				// Custom extensions, when any are defined, take priority over the extensions read
+				// from the currently loaded certificate.
+				byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+				if (storeType == 1 || storeType == 0) {
+					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
+
+					var pfx = new CertificateContainer();
+					pfx.p(certData, password);
+					ImportCertificate(pfx, password, sa);
+				}
+				else if (storeType == 2) {
+					var pem = new CertFileStream(StringUtil2.Vm(storeContent));
+					pem.dj(certData);
+					pem.uy();
+				}
+				else
+					storeContent = StringUtil2.W(certData);
+			}
+			else
+				throw new ApiException(702, "Functionality not available");
+
+			LogInfo("Successfully created certificate, setting it to the Certificate property.");
+			LogStoreContent(storeContent, "Created certificate content");
+			// The handle is opened with the flag in effect during creation, so an EdDSA or ECDSA
+			// certificate is reopened through the same API that created it.
+			String winopts = "UseInternalSecurityAPI=" + useInternalSecurityApi;
+			SetCertificate(new CertificateHandle(storeType, storeContent, password, sa, winopts));
+		}
+		finally {
+			useInternalSecurityApi = sv_leave_open;
+		}
+	}
+
+	/// <summary>
+	/// Issues a certificate signed by the currently loaded certificate, which must already be set
+	/// before this is called; it reads certificate.po() while logging. Only the Windows user (0)
+	/// and machine (1) stores are supported.
+	/// </summary>
+	internal async Task IssueCertificateAsync(string sa, int j) {
+		LogInfo("Issuing a certificate:" +
+					"\n\tSubject: " + sa +
+					"\n\tSerial Number: " + j +
+					"\n\tValidity Offset: " + validityOffset +
+					"\n\tValidity Time: " + validityTime +
+					"\n\tIssuer Subject: " + certificate.po() +
+					"\n\tCSP: " + csp +
+					"\n\tKey Length: " + keyLength +
+					"\n\tSignature Algorithm: " + signatureAlgorithm);
+		if (storeType == 0 || storeType == 1) {
+			LogInfo("Issuing certificate and setting it to the Certificate property.");
+			byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, certificate, certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+
+			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
+
+			var pfx = new CertificateContainer();
+			pfx.p(certData, password);
+			ImportCertificate(pfx, password, sa);
+		}
+		else
+			throw new ApiException(702, "Functionality not available");
+
+		LogInfo("Issued the certificate successfully, setting it to the Certificate property.");
+		// Replaces the issuer held in certificate with a handle to the newly issued certificate,
+		// so any later issue signs with the new one.
+		SetCertificate(new CertificateHandle(storeType, storeContent, password, sa));
+	}
+
+	internal async Task ReleaseCertificateAsync() {
+		if (certificate == null)
+			throw new ApiException(272, "A certificate must be specified prior to this operation.");
+
+		certificate.l();
+		SetCertificate(null);
+	}
+
+	internal async Task ParseCertificateAsync(string sa, string sb, string sc) {
+		LogInfo("Parsing the input certificate. (data: " + sa
+					+ ", password: " + (string.IsNullOrEmpty(sb) ? "" : "********")
+					+ ", subject: " + sc + ")");
+		LogStoreContent(StringUtil2.Vf(sa), "Input certificate");
+		CertificateContainer pfx = new CertificateContainer();
+		try {
+			pfx.p(StringUtil2.Vf(sa), sb);
+			pfx.T(sc);
+		} finally {
+			LogInfo(pfx.fs());
+		}
+
+		// The value 99 turns off the store-type check. Types 0 and 1 always pass, 6/8/13 and
+		// 7/9/10 each accept any type from their own group, and the remaining listed types must
+		// match exactly.
+		if (importCertStoreType != 99)
+			ValidateImportStoreType(importCertStoreType, pfx.W());
+
+		ImportCertificate(pfx, sb, sc);
+	}
+
+	private void ValidateImportStoreType(int expected, int actual) {
+		if (expected == 0 || expected == 1)
+			return;
+
+		ApiException error = new ApiException(271, "Cannot open certificate store: invalid CertStoreType(expected: " + ChainValidator.QC(expected) + ", actual: " + ChainValidator.QC(actual) + ")");
+		switch (expected) {
+		case 2:
+		case 3:
+		case 11:
+		case 12:
+		case 14:
+		case 15:
+		case 16:
+		case 17:
+		case 18:
+		case 19:
+			if (actual != expected)
+				throw error;
+			break;
+		case 6:
+		case 8:
+		case 13:
+			if (actual != 6 && actual != 8 && actual != 13)
+				throw error;
+			break;
+		case 7:
+		case 9:
+		case 10:
+			if (actual != 7 && actual != 9 && actual != 10)
+				throw error;
+			break;
+		}
+	}
+
+	/// <summary>
+	/// Only the Windows user (0) or machine (1) store can receive imports. Without the system
+	/// store, the file-based store takes the certificate instead.
+	/// </summary>
+	private void ImportCertificate(CertificateContainer container, string certPassword, string subject) {
+		if (storeType != 1 && storeType != 0) {
+			string msg = "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.";
+			throw new ApiException(282, msg);
+		}
+
+		LogInfo("Importing the certificate into Windows " + (storeType == 1 ? "machine" : "user") + " store.");
+		LogInfo("Import Certificate Action: " + importCertAction.ToString() + " (" + GetImportActionName(importCertAction) + ")");
+		if (IsSystemStoreAvailable()) {
+			WindowsCertStore store = new WindowsCertStore();
+			// The target store is opened with the manager's store password, while the container is
+			// imported with certPassword.
+			store.G(storeType, storeContent, password);
+			try {
+				if (container.Y())
+					store.f(container.v(), subject, certPassword, importCertAction);
+				else if (container.M())
+					store.L(container.T(), subject, importCertAction);
+				else if (container.n())
+					store.m(container.I(), importCertAction);
+				else
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+			} finally {
+				store.AP();
+			}
+		}
+		else {
+			FileCertStore store = new FileCertStore();
+			store.G(storeType, storeContent, password);
+			try {
+				if (container.Y())
+					store.j(container.T(), certPassword, subject);
+				else if (container.M() || container.n())
+					store.j(container.I(), certPassword, subject);
+				else
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+			} finally {
+				store.AP();
+			}
+		}
+	}
+
+	internal async Task ExportCertificateAsync(string sa, string sb) {
+		if (certificate == null)
+			throw new ApiException(272, "A certificate must be specified prior to this operation.");
+
+		var _exportFormat = exportFormat;
+
+		var exportKey = exportPrivateKey;
+		var exportCertificate = certificate.Z();
+
+		LogInfo("Exporting certificate: " +
+					"\n\tExport Format: " + _exportFormat +
+					"\n\tExport Private Key: " + exportKey.ToString() +
+					"\n\tPFXFile: " + sa +
+					"\n\tPassword: " + (string.IsNullOrEmpty(sb) ? "" : "********") +
+					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.W()));
+		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
+		// combination is encoded here.
+		if (exportCertificate.Y() && exportKey && (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat)))
+			exportedContent = ExportToPfx(sb);
+		else {
+			Hashtable ht = new Hashtable();
+			if (StringUtil2.my("JWK", _exportFormat)) {
+				if (jwkExportX5c == true) {
+					CertificateHandle[] certChain = certificate.pm();
+					if (certChain != null && certChain.Length > 0) {
+						string json_x5c = "[";
+						for (int cc_indx = 0; cc_indx < certChain.Length; cc_indx++) {
+							// Per RFC 7517/7515, each certificate in the array
+							// MUST be represented as a base64 encoded string.
+							if (cc_indx > 0)
+								json_x5c += ", ";
+
+							string base64EncodedCertificate = StringUtil2.VY(StringUtil2.g(certChain[cc_indx].pj(), false));
+
+							json_x5c += "\"" + base64EncodedCertificate + "\"";
+						}
+						json_x5c += "]";
+
+						CollectionUtil.j(certificate.U(), "JWK_6_x5c", json_x5c);
+					}
+				}
+
+				String result = "";
+				IEnumerator _items = CollectionUtil.p(certificate.U());
+				while (_items.MoveNext()) {
+					// Attribute keys carry a 6-character prefix such as "JWK_2_", which is
+					// stripped for the log.
+					String txt = ((string)_items.Current).Substring(6);
+					result += "\n\t" + txt + ": " + CollectionUtil.D(certificate.U(), _items.Current)?.ToString();
+				}
+				if (result.Length > 0)
+					LogInfo(result);
+
+				CollectionUtil.j(ht, "CertAttrs", certificate.U());
+			}
+			if (certComment.Length > 0) {
+				LogInfo("\n\tComment: " + certComment);
+				CollectionUtil.j(ht, "Comment", certComment);
+			}
+			if (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat))
+				CollectionUtil.j(ht, "FakeCertSubject", certificate.po());
+
+			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
+		}
+		LogInfo("Successfully exported certificate.");
+		LogStoreContent(exportedContent, "Exported certificate content");
+		if (encodeExportedCert) {
+			if (StringUtil2.my(_exportFormat, "P7B") || StringUtil2.my(_exportFormat, "PKCS12") || StringUtil2.my(_exportFormat, "PFX"))
+				LogInfo("Encoding the exported certificate data in Base64 format.");
+
+			if (StringUtil2.my(_exportFormat, "P7B"))
+				exportedContent = StringUtil2.b(exportedContent, "PKCS7");
+			else if (StringUtil2.my(_exportFormat, "PFX") || StringUtil2.my(_exportFormat, "PKCS12"))
+				exportedContent = StringUtil2.Y(exportedContent);
+		}
+
+		try {
+			if (!StringUtil2.VH(sa)) {
+				LogInfo("Writing exported certificate data to file: " + sa + ".");
+				using (FileStream f = new FileStream(sa, FileMode.Create, FileAccess.Write, FileShare.None))
+					await f.WriteAsync(exportedContent, 0, exportedContent.Length);
+			}
+		}
+		catch (Exception ex) {
+			throw new ApiException(288, "Cannot export certificate: " + ApiException.b(ex));
+		}
+	}
+
+	internal async Task CreateKeyAsync(string sa) {
+		if (nsoftware.Sys.Internal.Public.CertLib.CngKeyExists(sa) && !replaceKey)
+			throw new ApiException(221, "Could not generate key: A key with that name already exists.");
+
+		// The previously created key is cleared before generating, so CreatedKey never reports a
+		// key from an earlier call.
+		keys.fT();
+
+		try {
+			string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
+			// to.
+			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
+			if (!pk.uy()) {
+				string blob = ChainValidator.eS(pk, "");
+
+				// Flag 128 allows an existing key to be overwritten when ReplaceKey is set; flag
+				// 32 selects the machine key store for store type 1.
+				uint dwflags = (uint)((replaceKey ? 128 : 0) | (storeType == 1 ? 32 : 0));
+				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.Qv(blob, "PRIVATE KEY"), dwflags, keyType);
+			}
+
+			pk.D(sa);
+			keys.b(pk);
+		}
+		catch (Exception ex) {
+			throw new ApiException(202, "Key creation failed: " + ApiException.b(ex));
+		}
+	}
+
+	internal async Task DeleteKeysetAsync(string sa) {
+		string curve_name = csp;
+		uint dwFlags = CryptoProviderHandle.g(ref curve_name);
+
+		if (IsSystemStoreAvailable()) {
+			IntPtr hProv = IntPtr.Zero;
+			try {
+				// When the CryptoAPI container cannot be opened, a CNG key with that name is tried
+				// instead, and only if both fail is error 221 thrown.
+				if (!nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext(ref hProv, sa, curve_name, dwFlags, 16u)) {
+					try {
+						nsoftware.Sys.Internal.Public.CertLib.CngDeleteKey(sa, (uint)(storeType == 1 ? 32 : 0));
+						return;
+					} catch {}
+					throw new ApiException(221, "Could not delete keyset.");
+				}
+			} finally {
+				if (hProv != IntPtr.Zero)
+					nsoftware.Sys.Internal.Public.WinSSL.CryptReleaseContext(hProv, 0u);
+			}
+		}
+		else {
+			// Without the system store, the key container is deleted by opening it with
+			// PersistKeyInCsp set to false and then clearing it.
+			var provider = new RSACryptoServiceProvider(
+				new CspParameters((int)dwFlags, curve_name, sa));
+			provider.PersistKeyInCsp = false;
+			provider.Clear();
+		}
+	}
+
+	internal async Task<string> CreateCsrAsync(string subject, string keyName) {
+		try {
+			ObjectList2 attributes = new ObjectList2();
+			ExtensionBuilder extensions = null;
+			// Every extension becomes one entry, and they are all gathered into a single
+			// extension-request attribute (PKCS#9 OID 1.2.840.113549.1.9.14). When there are none,
+			// the attribute is left out completely.
+			for (int i = 0; i < certExtensions.C(); i++) {
+				CustomExtension extension = (CustomExtension)certExtensions[i];
+				ExtensionBuilder entry = new ExtensionBuilder();
+				entry.eC();
+				entry.cU(extension.W());
+				entry.cj(extension.l());
+				if (extensions == null) {
+					extensions = new ExtensionBuilder();
+					extensions.eC();
+				}
+				extensions.cM(entry);
+			}
+
+			if (!StringUtil2.VH(requestSubjectAltNames)) {
+				CertificateExtension altNames = ChainValidator.eb(requestSubjectAltNames);
+				ExtensionBuilder entry = new ExtensionBuilder();
+				entry.eC();
+				entry.cU("2.5.29.17");
+				entry.cj(altNames.b());
+				if (extensions == null) {
+					extensions = new ExtensionBuilder();
+					extensions.eC();
+				}
+				extensions.cM(entry);
+			}
+
+			if (requestUsageFlags > 0) {
+				DerEncoder writer = new DerEncoder();
+				writer.j = StringUtil2.C(requestUsageFlags, 2);
+				ExtensionBuilder entry = new ExtensionBuilder();
+				entry.eC();
+				entry.cU("2.5.29.15");
+				entry.cj(writer.b());
+				if (extensions == null) {
+					extensions = new ExtensionBuilder();
+					extensions.eC();
+				}
+				extensions.cM(entry);
+			}
+
+			if (!StringUtil2.VH(requestExtendedKeyUsage)) {
+				ExtensionBuilder entry = new ExtensionBuilder();
+				entry.eC();
+				entry.cU("2.5.29.37");
+				entry.cj(ChainValidator.Qe(requestExtendedKeyUsage));
+				if (extensions == null) {
+					extensions = new ExtensionBuilder();
+					extensions.eC();
+				}
+				extensions.cM(entry);
+			}
+
+			if (extensions != null) {
+				CsrRequestAttribute attribute = new CsrRequestAttribute();
+				CsrAttributeSet attributeSet = new CsrAttributeSet();
+				attributeSet.D(extensions.eL());
+				attribute.R.U = "1.2.840.113549.1.9.14";
+				attribute.isv.v(attributeSet);
+				attributes.Add(attribute);
+			}
+
+			PrivateKeyInfo key = keys.S("CSRKey");
+			if (key != null)
+				LogInfo("Using private key specified by the CSRKey setting.");
+
+			// Key selection order is the CSRKey setting first, then an existing CNG key named
+			// keyName, and only then a freshly generated key that is never saved.
+			if (key == null) {
+				if (nsoftware.Sys.Internal.Public.CertLib.CngKeyExists(keyName)) {
+					key = new PrivateKeyInfo();
+					byte[] keyBlob = nsoftware.Sys.Internal.Public.CertLib.CngExportKey(keyName);
+					ChainValidator.H(key, keyBlob, false, false, "");
+				}
+				else {
+					string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+					key = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
+				}
+			}
+
+			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
+			return StringUtil2.VY(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
+		}
+		catch (Exception ex) {
+			throw new ApiException(ex, 285, ex.Message);
+		}
+	}
+
+	/// <summary>
+	/// Signing through the certificate's own store is tried first; an exception or an empty result
+	/// there falls back to the internal signer, and only that second failure is thrown.
+	/// </summary>
+	internal async Task<string> SignCsrAsync(byte[] sa, int j) {
+		string result = "";
+		CertificateStoreHandler store = certificate.D();
+		try {
+			result = store.A(sa, j, validityOffset, validityTime, signatureAlgorithm);
+			if (!StringUtil2.VH(result))
+				return result;
+		} catch (Exception ex) {
+			LogInfo("CSR signing via Windows API failed: " + ApiException.b(ex));
+		}
+
+		try {
+			result = ChainValidator.g(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
+		} catch (Exception ex) {
+			throw new ApiException(202, "CSR signing failed: " + ApiException.b(ex));
+		}
+		return result;
+	}
+
+	internal async Task<string> FindCertificateAsync(string sa) {
+		string[] veg;
+		veg = new string[1];
+		certificate = ChainValidator.eG(sa, veg);
+		return veg[0];
+	}
+
+	internal async Task ImportSignedCsrAsync(byte[] sa, string sb) {
+		CertificateStoreHandler store = OpenStore();
+
+		// PEM PKCS#7 input is unpacked to its certificate before the import into the current
+		// store.
+		if (ByteBuffer3.C(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
+			LogInfo("Decoding signed CSR from PKCS#7 format.");
+
+			Pkcs7CertStore store7 = new Pkcs7CertStore();
+			store7.G(12, sa, "");
+			sa = store7.n();
+		}
+
+		try {
+			LogInfo("Importing signed CSR into current certificate store.");
+			store.y(sa, sb, csp, keyType);
+		} finally {
+			store.AP();
+		}
+
+		LogInfo("Successfully imported signed CSR into current certificate store.");
+	}
+
+	internal async Task<string> EnumerateKeyContainersAsync()
+	{
+		if (IsSystemStoreAvailable()) {
+			uint dwType = 0xF0000000;
+			uint dwFlags = 0x00000001;
+			byte[] szName = new byte[1000];
+			int szNameLen = szName.Length - 1;
+			listOutput = new StringWriter();
+			CryptoProviderHandle provInfo = new CryptoProviderHandle();
+			provInfo.j(csp, null, dwType);
+			string provName = "";
+			// Flag 1 on the first call starts the enumeration; after that, 0 continues it.
+			// szNameLen starts one byte short of the buffer, which leaves space for a terminating
+			// zero.
+			while (nsoftware.Sys.Internal.Public.WinSSL.CryptGetProvParam(provInfo.K(), 2u, szName, ref szNameLen, dwFlags)) {
+				v();
+				dwFlags = 0;
+				provName = GetNullTerminatedString(szName);
+				CryptoProviderHandle keyContInfo = new CryptoProviderHandle();
+				try {
+					keyContInfo.j(csp, provName, 0u);
+					AddKeyContainerInfo(keyContInfo, 1, provName);
+					AddKeyContainerInfo(keyContInfo, 2, provName);
+				} catch {
+					// Containers that cannot be opened are still listed, with a key type and
+					// length of zero.
+					WriteKeyListEntry(provName, 0, "", 0);
+				}
+			}
+
+			EnumerateCngKeys();
+
+			return listOutput.ToString();
+		}
+		else
+			throw new ApiException(702, "Functionality not available on " + PlatformInfo.I() + ".");
+	}
+
+	private string GetNullTerminatedString(byte[] buffer) {
+		// The string stops at the first zero byte in the buffer.
+		int length = ByteBuffer3.e(buffer, new byte[1]);
+		return StringUtil2.Y(buffer, 0, length);
+	}
+
+	internal void EnumerateCngKeys() {
+		IntPtr hProv = IntPtr.Zero;
+		IntPtr hCryptKey = IntPtr.Zero;
+		try {
+			hProv = nsoftware.Sys.Internal.Public.CertLib.CngOpenStorageProvider();
+			string keyName = "";
+			string algGroup = "";
+			int length = 0;
+			int keySpec = 0;
+			while (nsoftware.Sys.Internal.Public.CertLib.CngEnumKeys(hProv, ref hCryptKey, 0u, ref keyName, ref algGroup, ref length, ref keySpec)) {
+				WriteKeyListEntry(keyName, keySpec, algGroup, length);
+			}
+		} finally {
+			if (hProv != IntPtr.Zero)
+				nsoftware.Sys.Internal.Public.CertLib.CngCloseStorageProvider(hProv);
+		}
+	}
+
+	internal void AddKeyContainerInfo(CryptoProviderHandle provider, int keySpec, string containerName) {
+		if (provider.m(keySpec) && provider.r() != IntPtr.Zero) {
+			int keyLen = 0;
+			byte[] buffer = new byte[1000];
+			int bufferLength = buffer.Length;
+			string algorithm = "";
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 7u, buffer, ref bufferLength, 0u))
+				algorithm = nsoftware.Sys.Internal.Public.CertLib.TransAlg(nsoftware.Sys.Internal.Public.WinSSL.CryptFindOIDInfoReturnString(3u, buffer, 0));
+
+			// bufferLength is not reset after the algorithm query, so this call reuses whatever
+			// length that query left behind.
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 9u, buffer, ref bufferLength, 0u))
+				keyLen = BitConverter.ToInt32(buffer, 0);
+
+			WriteKeyListEntry(containerName, keySpec, algorithm, keyLen);
+		}
+	}
+
+	internal async Task ResetDefaultsAsync() {
+		ResetDefaults();
+	}
+
+	private void ResetDefaults() {
+		publicExponent = 65537;
+		keyType = 1;
+		SetCertificate(null);
+		storeType = 0;
+		storeContent = StringUtil2.Vo("MY");
+		password = "";
+		auxiliaryName = "";
+		// Uses the current tick count as a placeholder hashed password, so it is different every
+		// time defaults are reset.
+		SetHashedPassword(DateTime.Now.Ticks.ToString());
+		if (pkcs11 != null)
+			pkcs11.W();
+	}
+
+	internal async Task<string> ListCurrentUserStoresAsync()
+	{
+		if (CharsetHolder.H())
+			throw new ApiException(702, "Functionality not available on MONO Unix platform.");
+
+		listOutput = new StringWriter();
+		if (IsSystemStoreAvailable()) {
+			if (!nsoftware.Sys.Internal.Public.WinSSL.CertEnumSystemStore(65536, IntPtr.Zero, IntPtr.Zero, storeEnumCallback)) {
+				v();
+				string msg = string.Format("Error enumerating certificate stores: {0}", nsoftware.Sys.Internal.Public.NSSystem.FormatLastError());
+				throw new ApiException(279, msg);
+			}
+		}
+		else
+			ListRegistryStores(Registry.CurrentUser);
+
+		return listOutput.ToString();
+	}
+
+	internal async Task<string> ListLocalMachineStoresAsync()
+	{
+		if (CharsetHolder.H())
+			throw new ApiException(702, "Functionality not available on MONO Unix platform.");
+
+		listOutput = new StringWriter();
+		if (IsSystemStoreAvailable()) {
+			if (!nsoftware.Sys.Internal.Public.WinSSL.CertEnumSystemStore(131072, IntPtr.Zero, IntPtr.Zero, storeEnumCallback)) {
+				v();
+				string msg = string.Format("Error enumerating certificate stores: {0}", nsoftware.Sys.Internal.Public.NSSystem.FormatLastError());
+				throw new ApiException(279, msg);
+			}
+		}
+		else
+			ListRegistryStores(Registry.LocalMachine);
+
+		return listOutput.ToString();
+	}
+
+	private void ListRegistryStores(RegistryKey root) {
+		RegistryKey key = root.OpenSubKey("Software\\Microsoft\\SystemCertificates");
+		if (key != null) {
+			string[] names = key.GetSubKeyNames();
+			for (int i = 0; i < names.Length; i++)
+				WriteStoreListEntry(StringUtil2.Vr(names[i]));
+		}
+	}
+
+	internal async Task<string> ListCertificatesAsync() {
+		listOutput = new StringWriter();
+		// Store type 20 is read through a temporary PKCS#11 provider opened with storeContent as
+		// its path and password as its PIN, and that provider is always closed afterward.
+		if (storeType == 20) {
+			Pkcs11Provider provider = new Pkcs11Provider(null, new object());
+			try {
+				provider.N(StringUtil2.Vm(storeContent), password);
+				ObjectList2 certs = provider.e();
+				for (int i = 0; i < certs.C(); i++) {
+					CertificateHandle cert = (CertificateHandle)certs.C(i);
+					WriteCertListEntry(cert.F(), cert.po(), cert.ph(), cert.vc(), cert.pG());
+				}
+			} finally {
+				provider.W();
+			}
+			return listOutput.ToString();
+		}
+
+		CertificateStoreHandler store = OpenStore();
+		try {
+			store.Q(this);
+		} finally {
+			store.AP();
+		}
+		return listOutput.ToString();
+	}
+
+	private CertificateStoreHandler OpenStore() {
+		LogInfo("Opening certificate store: \nStore Type: " + ChainValidator.QC(storeType) + "\nPassword: " + (string.IsNullOrEmpty(password) ? "" : "********"));
+		LogStoreContent(storeContent, "Store content");
+		CertificateStoreHandler store = null;
+		// Types 11 and 12 always use the PKCS#7 store, even when the system store is available.
+		// Type 20 is not handled here because ListCertificatesAsync deals with it before calling.
+		if (storeType == 11 || storeType == 12)
+			store = new Pkcs7CertStore();
+		else if (IsSystemStoreAvailable())
+			store = new WindowsCertStore();
+		else if (storeType == 0 || storeType == 1)
+			store = new FileCertStore();
+		else if (storeType >= 6)
+			store = new SystemCertStore();
+		else if (storeType == 3 || storeType == 2)
+			store = new PemCertStore();
+		else
+			throw new ApiException(271, "Store type not supported.");
+
+		store.G(storeType, storeContent, password);
+		LogInfo("Successfully opened certificate store.");
+		return store;
+	}
+
+	internal void GetChainStatus(ref int errorStatus, ref int infoStatus) {
+		IntPtr chainContext = IntPtr.Zero;
+		IntPtr certContext = certificate.vi();
+		if (certContext != IntPtr.Zero) {
+			try {
+				try {
+					chainContext = nsoftware.Sys.Internal.Public.CertMgrLib.GetChainContext(certContext);
+					nsoftware.Sys.Internal.Public.CERT_TRUST_STATUS status = nsoftware.Sys.Internal.Public.CertMgrLib.GetTrustStatus(chainContext);
+					errorStatus = status.dwErrorStatus;
+					infoStatus = status.dwInfoStatus;
+				} catch (nsoftware.Sys.Internal.Public.NSSystemException ex) {
+					throw new ApiException(ex, 274, ex.Message);
+				}
+			} finally {
+				if (chainContext != IntPtr.Zero)
+					nsoftware.Sys.Internal.Public.WinSSL.CertFreeCertificateChain(chainContext);
+			}
+		}
+	}
+
+	internal int EvaluateClientTrust(byte[][] chain) {
+		return nsoftware.Sys.Internal.Public.CFLib.ClientTrustEvaluate(chain);
+	}
+
+	internal bool IsTrustApiAvailable() {
+		return nsoftware.Sys.Internal.Public.CFLib.IsCFAvailable();
+	}
+
+	/// <summary>
+	/// Reports chain trust through CertChain events and one tab-separated line per certificate;
+	/// every line carries the same errorStatus and infoStatus, computed once for the whole chain.
+	/// </summary>
+	internal async Task<string> ValidateChainAsync() {
+		if (certificate == null)
+			throw new ApiException(272, "A certificate must be specified prior to this operation.");
+
+		listOutput = new StringWriter();
+		int errorStatus = 0;
+		int infoStatus = 0;
+		CertificateHandle[] chain = certificate.pm();
+		if (IsSystemStoreAvailable()) {
+			GetChainStatus(ref errorStatus, ref infoStatus);
+		}
+		else {
+			// Without the system store, the chain starts out marked untrusted (32), and only a
+			// root or issuer match found below clears that flag.
+			errorStatus = 32;
+			if (CharsetHolder.avz && (IsTrustApiAvailable() || Environment.OSVersion.Platform == PlatformID.Unix)) {
+				if (IsTrustApiAvailable()) {
+					byte[][] encoded = new byte[chain.Length][];
+					for (int i = 0; i < chain.Length; i++)
+						encoded[i] = chain[i].pj();
+
+					int trust = EvaluateClientTrust(encoded);
+					// Trust results 1 and 4 both count as trusted and become 0; any other result
+					// is passed through unchanged as the error status.
+					errorStatus = (trust == 1 || trust == 4) ? 0 : trust;
+				}
+				else if (Environment.OSVersion.Platform == PlatformID.Unix) {
+					if (caCertFilePaths != null) {
+						string[] paths = caCertFilePaths.Split(new char[] { ';' });
+						for (int p = 0; p < paths.Length; p++) {
+							string path = paths[p];
+							CloudStorage.FileInfo fileInfo = new CloudStorage.FileInfo(path);
+							if (!fileInfo.Y())
+								continue;
+
+							SystemCertStore store = null;
+							// The cache is static and shared by every instance, so reads and
+							// writes happen under the lock. An entry is reused only while the
+							// file's timestamp still matches; a changed file reloads the store and
+							// overwrites the entry.
+							lock (storeCache) {
+								if (storeCache.ContainsKey(path)) {
+									KeyCacheEntry cached = (KeyCacheEntry)storeCache[path];
+									if (cached.Timestamp == fileInfo.I())
+										store = cached.Store;
+								}
+
+								if (store == null) {
+									store = new SystemCertStore();
+									store.G(6, StringUtil2.Vf(path), (string)null);
+									KeyCacheEntry entry = new KeyCacheEntry();
+									entry.Store = store;
+									entry.Timestamp = fileInfo.I();
+									if (storeCache.ContainsKey(path))
+										storeCache[path] = entry;
+									else
+										storeCache.Add(path, entry);
+								}
+							}
+
+							// Walks from the last certificate in the chain toward the leaf and
+							// stops at the first one that is either in the bundle byte for byte or
+							// signed by a certificate found in it.
+							for (int i = chain.Length - 1; i >= 0; i--) {
+								CertificateHandle cert = chain[i];
+								CertificateChainEntry trusted = null;
+								try {
+									// A lookup that throws is treated the same as no match, so a
+									// bundle without this subject does not end validation.
+									trusted = store.A(cert.po(), CharsetHolder.awa);
+								} catch {
+								}
+
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(cert.pj(), trusted.U())) {
+									errorStatus = 0;
+									break;
+								}
+
+								CertificateChainEntry issuer = null;
+								try {
+									issuer = store.A(cert.ph(), CharsetHolder.awa);
+								} catch {
+								}
+
+								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(cert.pj(), issuer.U())) {
+									errorStatus = 0;
+									break;
+								}
+							}
+
+							// A match in one bundle is enough; the remaining paths are not opened.
+							if (errorStatus == 0)
+								break;
+						}
+					}
+				}
+			}
+			else {
+				// Only the last certificate of the chain is checked against the Root and CA
+				// stores, while every certificate in the chain can add flag 1.
+				CertificateHandle root = chain[chain.Length - 1];
+				FileCertStore fileStore = new FileCertStore();
+				string[] storeNames = new string[] { "Root", "CA" };
+				for (int i = 0; i < chain.Length; i++) {
+					if (chain[i].py() != 0)
+						errorStatus |= 1;
+				}
+
+				// Store type 0 is the user store and 1 is the machine store. When
+				// SearchMachineStore is false, the single-element array holds only 0, so only the
+				// user store is searched.
+				int[] storeTypes = new int[] { 0, 1 };
+				if (!searchMachineStore)
+					storeTypes = new int[1];
+
+				for (int s = 0; s < storeTypes.Length; s++) {
+					bool found = false;
+					for (int n = 0; n < storeNames.Length; n++) {
+						fileStore.G(storeTypes[s], StringUtil2.Vf(storeNames[n]), string.Empty);
+						try {
+							try {
+								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(root.pj(), trusted.U())) {
+									// Clearing only bit 32 keeps any flag 1 already set from a
+									// per-certificate check.
+									errorStatus &= ~32;
+									found = true;
+									break;
+								}
+
+								CertificateChainEntry issuer = fileStore.A(root.ph(), CharsetHolder.awa);
+								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(root.pj(), issuer.U())) {
+									errorStatus &= ~32;
+									found = true;
+									break;
+								}
+							} catch {
+							}
+						} finally {
+							// The same FileCertStore is reopened for each store and name, so it is
+							// closed after every attempt whether or not the lookup threw.
+							fileStore.AP();
+						}
+					}
+
+					if (found)
+						break;
+				}
+			}
+		}
+
+		for (int i = 0; i < chain.Length; i++) {
+			CertificateHandle cert = chain[i];
+			WriteCertChainEntry(cert.pv(), cert.po(), cert.ph(), cert.vc(), errorStatus, infoStatus);
+		}
+
+		return listOutput.ToString();
+	}
+
+	private byte[] ExportToPfx(string pfxPassword) {
+		CertificateStoreHandler store = certificate.D();
+		if (store is WindowsCertStore || store is FileCertStore)
+			return store.X(pfxPassword);
+
+		throw new ApiException(288, "Cannot export certificate to PFX.");
+	}
+
+	private bool OnStoreEnumerated(IntPtr storeName, uint flags, IntPtr storeInfo, IntPtr reserved, IntPtr arg) {
+		WriteStoreListEntry(Marshal.PtrToStringUni(storeName));
+		// Returning false ends the store enumeration once awo is set.
+		return awo == null;
+	}
+
+	internal void WriteCertChainEntry(byte[] certEncoded, string subject, string issuer, string serialNumber, int trustStatus, int trustInfo) {
+		if (listener != null)
+			listener.FireCertChain(certEncoded, subject, issuer, serialNumber, trustStatus, trustInfo);
+
+		listOutput.WriteLine("{0}\t{1}\t{2}\t{3:x}\t{4:x}", new object[] { subject, issuer, serialNumber, trustStatus, trustInfo });
+	}
+
+	internal void WriteCertListEntry(byte[] certEncoded, string subject, string issuer, string serialNumber, bool hasPrivateKey) {
+		if (listener != null)
+			listener.FireCertList(certEncoded, subject, issuer, serialNumber, hasPrivateKey);
+
+		listOutput.WriteLine("{0}\t{1}\t{2}\t{3}", new object[] { subject, issuer, serialNumber, hasPrivateKey });
+	}
+
+	internal void WriteKeyListEntry(string keyContainer, int keyType, string algorithm, int keyLength) {
+		if (listener != null)
+			listener.FireKeyList(keyContainer, keyType, algorithm, keyLength);
+
+		listOutput.WriteLine("{0}\t{1}\t{2}\t{3}", new object[] { keyContainer, keyType, algorithm, keyLength });
+	}
+
+	public override void FireError(int errorCode, string description) {
+		if (listener != null)
+			listener.FireError(errorCode, description);
+	}
+
+	internal void WriteStoreListEntry(string certStore) {
+		if (listener != null)
+			listener.FireStoreList(certStore);
+
+		listOutput.WriteLine(certStore);
+	}
+
+	internal void RaiseLog(int level, string message, string logType) {
+		if (listener != null)
+			listener.FireLog(level, message, logType);
+	}
+
+	public void LogStoreContent(byte[] content, string label) {
+		// Store contents are logged only at level 3. If the content names an existing file, the
+		// file's bytes are logged in its place.
+		if (logLevel < 3)
+			return;
+
+		if (File.Exists(StringUtil2.Vm(content)))
+			content = ChainValidator.Qa(StringUtil2.Vm(content));
+
+		if (StringUtil2.VK(content))
+			content = StringUtil2.p(1, content);
+
+		LogMessage(3, label + ": \n" + StringUtil2.VY(content), "Certificate Store");
+	}
+
+	public void LogInfo(string message) {
+		LogMessage(1, message, "Info");
+	}
+
+	public void LogMessage(int level, string message, string logType) {
+		if (level > logLevel)
+			return;
+
+		// A single trailing CRLF is removed so that log lines do not end in a blank line.
+		if (message.EndsWith("\r\n", StringComparison.Ordinal))
+			message = message.Substring(0, message.Length - 2);
+
+		RaiseLog(level, message, logType);
+	}
+
+	private string GetImportActionName(int action) {
+		switch (action) {
+		case 1:
+			return "CERT_STORE_ADD_NEW";
+		case 2:
+			return "CERT_STORE_ADD_USE_EXISTING ";
+		case 3:
+			return "CERT_STORE_ADD_REPLACE_EXISTING";
+		case 4:
+			return "CERT_STORE_ADD_ALWAYS";
+		case 5:
+			return "CERT_STORE_ADD_REPLACE_EXISTING_INHERIT_PROPERTIES";
+		case 6:
+			return "CERT_STORE_ADD_NEWER";
+		case 7:
+			return "CERT_STORE_ADD_NEWER_INHERIT_PROPERTIES";
+		default:
+			return "Unknown import certificate action value.";
+		}
+	}
+
+	/// <summary>
+	/// Existing OIDs are updated in place or, when the value is null or empty, removed; only
+	/// unknown OIDs are appended, as non-critical extensions.
+	/// </summary>
+	private void SetExtension(string oid, byte[] value) {
+		for (int i = 0; i < customExtensions.C(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.H(i);
+			if (oid.Equals(extension.W())) {
+				if (value == null || value.Length == 0)
+					customExtensions.a(i);
+				else
+					((CustomExtension)customExtensions.C(i)).v(value);
+				return;
+			}
+		}
+		customExtensions.Add(new CustomExtension(oid, value, false));
+	}
+
+	private byte[] GetExtension(string oid) {
+		for (int i = 0; i < customExtensions.C(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.C(i);
+			if (oid.Equals(extension.W()))
+				return extension.l();
+		}
+		return null;
+	}
+
+};
+} // namespace

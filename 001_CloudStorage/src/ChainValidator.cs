@@ -1,0 +1,544 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+    internal sealed partial class ChainValidator
+    {
+        public static void OrderChain(ObjectList2 certs)
+        {
+            if (certs.Count <= 1) return;
+
+            ObjectList2 newCerts = new ObjectList2();
+
+            // Find last cert related to server cert
+            ChainElement currCert = (ChainElement)certs[0];
+            certs.a(0);
+            newCerts.Add(currCert);
+
+            while (true)
+            {
+                ChainElement nextCert = FindAdjacentCert(currCert, certs, true);
+                if (nextCert != null)
+                {
+                    currCert = nextCert;
+                    newCerts.C(currCert, 0);
+                    certs.Remove(nextCert);
+                }
+                else
+                {
+                    break;
+                }
+            }
+
+            currCert = (ChainElement)newCerts[newCerts.Count - 1];
+            while (true)
+            {
+                ChainElement nextCert = FindAdjacentCert(currCert, certs, false);
+                if (nextCert != null)
+                {
+                    currCert = nextCert;
+                    newCerts.Add(currCert);
+                    certs.Remove(nextCert);
+                }
+                else
+                {
+                    break;
+                }
+            }
+
+            for (int i = 0; i < certs.Count; i++) newCerts.Add(certs[i]);
+            certs.Clear();
+            for (int i = 0; i < newCerts.Count; i++) certs.Add(newCerts[i]);
+        }
+
+        private static ChainElement FindAdjacentCert(ChainElement curr, ObjectList2 certs, bool findIssuer)
+        {
+            string currSubject = M(curr.U.C.p.v);
+            string currIssuerName = M(curr.U.C.itc.v);
+
+            if (findIssuer)
+            {
+                for (int i = 0; i < certs.Count; i++)
+                {
+                    ChainElement currCert = (ChainElement)certs[i];
+                    string currCertSubject = M(currCert.U.C.p.v);
+                    if (currIssuerName.Equals(currCertSubject))
+                    {
+                        certs.a(i);
+                        return currCert;
+                    }
+                }
+            }
+            else
+            {
+                for (int i = 0; i < certs.Count; i++)
+                {
+                    ChainElement currCert = (ChainElement)certs[i];
+                    string currCertIssuerName = M(currCert.U.C.itc.v);
+                    if (currSubject.Equals(currCertIssuerName))
+                    {
+                        certs.a(i);
+                        return currCert;
+                    }
+                }
+            }
+
+            return null;
+        }
+
+        public static async Task<byte[]> C(string Url, ObjectList2 Headers, byte[] Body)
+        {
+            HttpWebRequest req = null;
+            HttpWebResponse resp = null;
+            byte[] ret;
+            MemoryStream ms = new MemoryStream();
+
+            try
+            {
+                req = (HttpWebRequest)WebRequest.Create(Url);
+                req.Method = (Body == null) ? "GET" : "POST";
+                req.AllowAutoRedirect = true;
+
+                if (Headers != null)
+                {
+                    for (int i = 0; i < Headers.C(); i += 2)
+                    {
+                        string currHeader = (string)Headers.C(i);
+                        if (StringUtil2.my(currHeader, "Content-Type"))
+                            req.ContentType = (string)Headers.C(i + 1);
+                        else
+                            req.Headers.Add((string)Headers.C(i), (string)Headers.C(i + 1));
+                    }
+                }
+
+                if (Body != null)
+                {
+                    Stream st = req.GetRequestStream();
+                    st.Write(Body, 0, Body.Length);
+                    st = null;
+                }
+
+                resp = (HttpWebResponse)await req.GetResponseAsync();
+                if (resp.StatusCode == HttpStatusCode.OK)
+                {
+                    Stream st = resp.GetResponseStream();
+                    byte[] respBuf = new byte[4096];
+                    int nRead;
+
+                    nRead = await st.ReadAsync(respBuf, 0, respBuf.Length);
+                    while (nRead > 0)
+                    {
+                        ms.Write(respBuf, 0, nRead);
+                        nRead = await st.ReadAsync(respBuf, 0, respBuf.Length);
+                    }
+                    st = null;
+                    respBuf = null;
+                }
+            }
+            catch { }
+            finally
+            {
+                if (resp != null)
+                    resp.Close();
+            }
+
+            ret = ms.ToArray();
+
+            return ret;
+        }
+
+        public static async System.Threading.Tasks.Task<uint> X(CertificateHandle Context, ObjectList2 Chain, string Subject, string Policy, int Flags, string Purpose, string Usage, string[] Roots, string[] Trusted, int Mode)
+        {
+            return await ChainValidator.C(Context, Chain, Subject, Policy, Flags, Purpose, Usage, Roots, Trusted, Mode, true);
+        }
+
+        public static async System.Threading.Tasks.Task<uint> C(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
+        {
+            uint retval = HostNameMatcher.iie;
+            Errors[0] = "OK";
+
+            if ((Flags & 1) == 0 && Certificate.py() != 0)
+            {
+                Errors[0] = "A required certificate is not within its validity period.";
+                retval = HostNameMatcher.iif;
+            }
+
+            string strChain = "";
+            for (int i = 0; i < Chain.Count; i++)
+            {
+                if (strChain.Length > 0)
+                {
+                    strChain += "\r\n";
+                }
+                strChain += (string)Chain[i];
+            }
+
+            try
+            {
+                ChainVerifier verifier = new ChainVerifier();
+                verifier.J(IsStrict);
+
+                CertificateHandle certIssuer = Certificate;
+                if (Chain.Count > 1 && strChain.Length > 0)
+                {
+                    certIssuer = new CertificateHandle(9, strChain, "", Certificate.po());
+                }
+
+                if (retval == HostNameMatcher.iie)
+                {
+                    if (!StringUtil2.VH(Host))
+                    {
+                        string[] arr = ChainValidator.Qw(Host);
+                        ObjectList2 al = new ObjectList2();
+                        for (int i = 0; i < arr.Length; i++)
+                        {
+                            CertificateHandle currCert = new CertificateHandle(7, arr[i], "", "*");
+                            al.Add(currCert);
+                        }
+
+                        verifier.p(al);
+                        arr = null;
+                        al = null;
+                    }
+                    if (verifier.v(certIssuer, Usage, Flags) != 0)
+                    {
+                        retval = HostNameMatcher.Q;
+                        Errors[0] = "A certification chain processed correctly but terminated in a root certificate not trusted by the trust provider.";
+                    }
+
+                    try
+                    {
+                        if ((Options & 4) != 0 || (Options & 8) != 0)
+                        {
+                            bool throw_errors = (Options & 8) != 0;
+                            await ChainValidator.C(Certificate, certIssuer, Chain, Host, throw_errors);
+                        }
+
+                        if ((Options & 1) != 0 || (Options & 2) != 0)
+                        {
+                            bool throw_errors = (Options & 2) != 0;
+                            // verify server cert
+                            await ChainValidator.X(Certificate, 0, certIssuer, Chain, Host, throw_errors);
+
+                            // verify the other certificates of the chain
+                            for (int i = 1; i < Chain.Count; i++)
+                            {
+                                CertificateHandle currChainCert = new CertificateHandle(9, (string)Chain[i], "", "*");
+                                await ChainValidator.X(currChainCert, i, certIssuer, Chain, Host, false);
+                                currChainCert = null;
+                            }
+
+                            if (!StringUtil2.VH(Host))
+                            {
+                                string[] arrHost = ChainValidator.Qw(Host);
+                                for (int i = 1; i < arrHost.Length; i++)
+                                {
+                                    CertificateHandle currHostCert = new CertificateHandle(9, arrHost[i], "", "*");
+                                    await ChainValidator.X(currHostCert, i, certIssuer, Chain, Host, false);
+                                    currHostCert = null;
+                                }
+                                arrHost = null;
+                            }
+                        }
+                    }
+                    catch (ApiException me)
+                    {
+                        retval = (uint)me.U();
+                        Errors[0] = me.Y();
+                    }
+                }
+
+                verifier = null;
+                certIssuer = null;
+            }
+            catch (Exception ex)
+            {
+                Messages[0] = "Error verifying certificate chain: " + ApiException.b(ex);
+                retval = 275u;
+            }
+
+            if (retval == HostNameMatcher.iie)
+            {
+                if (!StringUtil2.VH(ExpectedHost) && !HostNameMatcher.v(Certificate.po(), ExpectedHost) && !HostNameMatcher.I(Certificate.pR(), ExpectedHost))
+                {
+                    retval = 275u;
+                    Errors[0] = "Server name does not match server certificate";
+                }
+            }
+
+            if (!StringUtil2.VH(AllowedAlgorithms) && Certificate != null && Certificate.va() != null)
+            {
+                string sigAlg = Certificate.va().Trim();
+                bool supported = true;
+                if (StringUtil2.my(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.my(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
+                else if (StringUtil2.my(sigAlg, "dsa-with-sha256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "dsa");
+                else if (StringUtil2.my(sigAlg, "RSA_MD5")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "rsa");
+                else if (StringUtil2.my(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "rsa");
+                else if (StringUtil2.my(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "ecdsa");
+                else if (StringUtil2.my(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "ecdsa");
+                else if (StringUtil2.my(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "ecdsa");
+                else if (StringUtil2.my(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "ecdsa");
+                else if (StringUtil2.my(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "ecdsa");
+                else
+                {
+                    Errors[0] = "Unrecognized server certificate signature algorithm (" + sigAlg + ").";
+                    return 280u;
+                }
+
+                if (!supported)
+                {
+                    Errors[0] = "Unsupported certificate signature algorithm (" + sigAlg + "). Supported signature algorithms: " + AllowedAlgorithms;
+                    return 280u;
+                }
+                sigAlg = null;
+            }
+
+            return retval;
+        }
+
+        private static async System.Threading.Tasks.Task<bool> X(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
+        {
+
+            ObjectList2 cdps = Certificate.pl();
+
+            if (cdps.Count == 0)
+            {
+                if (ThrowOnError)
+                    throw new ApiException(280, "CRL check failed: CRL is not supported by the certificate.");
+                else
+                    return false;
+            }
+
+            for (int i = 0; i < cdps.Count; i++)
+            {
+                string url = ((string)cdps[i]).Trim();
+                if (!url.StartsWith("http://", StringComparison.Ordinal) && !url.StartsWith("https://", StringComparison.Ordinal))
+                    continue;
+
+                // Download CRL
+                CrlInfo crl = new CrlInfo();
+                byte[] crlBuf = await ChainValidator.C(url, null, null);
+                if (crlBuf == null || crlBuf.Length == 0)
+                {
+                    if (ThrowOnError)
+                        throw new ApiException(280, "Failed to get a valid response from the CRL server: " + url);
+                    else
+                        return false;
+                }
+
+                crl.K(crlBuf);
+                crlBuf = null;
+
+                // Find cert which issues CRL
+                CertificateHandle certIssuer = null;
+                if (Endpoints.Count > 1)
+                {
+                    CertificateHandle[] arrCerts = Issuer.pm();
+                    for (int j = StartIndex; j < arrCerts.Length; j++)
+                    {
+                        CertificateHandle currCert = arrCerts[j];
+                        string currHash = eG(currCert.po());
+                        if (crl.e.Equals(currHash))
+                        {
+                            certIssuer = currCert;
+                            break;
+                        }
+                    }
+                    arrCerts = null;
+                }
+
+                if (certIssuer == null)
+                {
+                    // if we cannot find the cert which signed the CRL in the certificate chain,
+                    // assume it is the targetHost cert
+                    if (!StringUtil2.VH(CrlHostname))
+                    {
+                        string[] hostArr = ChainValidator.Qw(CrlHostname);
+                        for (int j = 0; j < hostArr.Length; j++)
+                        {
+                            CertificateHandle currCert = new CertificateHandle(7, hostArr[j], "", "*");
+                            string currHash = eG(currCert.po());
+                            if (crl.e.Equals(currHash))
+                            {
+                                certIssuer = currCert;
+                                break;
+                            }
+                        }
+                        hostArr = null;
+                    }
+                }
+
+                if (certIssuer == null)
+                {
+                    if (ThrowOnError)
+                        throw new ApiException(280, "CRL check failed: the issuer of the CRL was not found.");
+                    else
+                        return false;
+                }
+
+                bool sucess = ChainValidator.R(crl.m, crl.g, crl.v, certIssuer);
+                if (!sucess)
+                    throw new ApiException(280, "Server CRL cert signature mismatched.");
+
+                if (crl.fnj.Count > 0)
+                {
+                    // check CRL from each
+                    byte[] certSn = StringUtil2.Vx(Certificate.vc());
+                    for (int j = 0; j < crl.fnj.Count; j++)
+                    {
+                        if (ChainValidator.eC((byte[])crl.fnj[j], certSn))
+                        {
+                            throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.p[j]?.ToString());
+                        }
+                    }
+                    certSn = null;
+                }
+            }
+
+            return true;
+        }
+
+        private static async System.Threading.Tasks.Task<bool> C(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
+        {
+            ObjectList2 aiaLocations = Certificate.pD();
+            if (aiaLocations.Count == 0)
+            {
+                if (ThrowOnError)
+                    throw new ApiException(280, "OCSP check failed: OCSP is not supported by the certificate.");
+                else
+                    return false;
+            }
+
+            // Get OCSP URL and Issuer url if we have one.
+            string origOCSPUrl = "";
+            string origIssuerUrl = "";
+            for (int j = 0; j < aiaLocations.Count; j += 2)
+            {
+                string currAuthInfo = (string)aiaLocations[j];
+                AccessDescription currAuthLoc = (AccessDescription)aiaLocations[j + 1];
+                if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.1") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                {
+                    origOCSPUrl = currAuthLoc.W;
+                }
+                else if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.2") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                {
+                    origIssuerUrl = currAuthLoc.W;
+                }
+
+                if (origOCSPUrl.Length > 0 && origIssuerUrl.Length > 0) break;
+            }
+
+            if (origOCSPUrl.Length == 0)
+            {
+                if (ThrowOnError)
+                    throw new ApiException(280, "OCSP check failed: OCSP is not supported by the certificate.");
+                else
+                    return false;
+            }
+
+            // Find Issuer
+            string certIssuerName = ChainValidator.eG(Certificate.ph());
+
+            CertificateHandle certIssuer = null;
+            if (Chain.Count > 1)
+            {
+                CertificateHandle[] arrCerts = Issuer.pm();
+                for (int i = 0; i < arrCerts.Length; i++)
+                {
+                    CertificateHandle currCert = arrCerts[i];
+                    string currName = ChainValidator.eG(currCert.po());
+                    if (certIssuerName.Equals(currName))
+                    {
+                        certIssuer = currCert;
+                        break;
+                    }
+                }
+                arrCerts = null;
+            }
+
+            if (certIssuer == null && !StringUtil2.VH(Host))
+            {
+                // if we have not find the issuer cert in the certificate chain.
+                // It may be the targetHost cert
+                string[] arrHost = ChainValidator.Qw(Host);
+                for (int i = 0; i < arrHost.Length; i++)
+                {
+                    CertificateHandle currCert = new CertificateHandle(7, arrHost[i], "", "*");
+                    string currName = ChainValidator.eG(currCert.po());
+                    if (certIssuerName.Equals(currName))
+                    {
+                        certIssuer = currCert;
+                        break;
+                    }
+                }
+                arrHost = null;
+            }
+
+            // If we cannot find the issuer of target cert, download the issuer cert from the issuer url
+            if (certIssuer == null && origIssuerUrl.Length > 0)
+            {
+                byte[] issuerBuf = await ChainValidator.C(origIssuerUrl, null, null);
+                if (issuerBuf == null || issuerBuf.Length == 0)
+                {
+                    if (ThrowOnError)
+                        throw new ApiException(280, "Failed to get the Issuer from the url: " + origIssuerUrl);
+                    else
+                        return false;
+                }
+
+                certIssuer = new CertificateHandle(7, issuerBuf, "", "*");
+                issuerBuf = null;
+            }
+
+            // all the revocation check requires CAs certificate for certificate signature verification. 
+            if (certIssuer == null)
+            {
+                throw new ApiException(280, "Failed to find the Issuer of the certificate: " + Certificate.po());
+            }
+
+            OcspRequest ocspReq = new OcspRequest();
+            ocspReq.U(certIssuer.pj());
+            ocspReq.Y(Certificate.pj());
+            byte[] reqBuf = ocspReq.H();
+
+            ObjectList2 headers = new ObjectList2();
+            headers.Add("Content-Type");
+            headers.Add("application/ocsp-request");
+
+            byte[] retBuf = await ChainValidator.C(origOCSPUrl, headers, reqBuf);
+            if (retBuf == null || retBuf.Length == 0)
+            {
+                if (ThrowOnError)
+                    throw new ApiException(280, "Failed to get a valid response from the OCSP server: " + origOCSPUrl);
+                else
+                    return false;
+            }
+
+            ocspReq.M(retBuf);
+            ObjectList2 respSigs = ocspReq.g();
+            if (respSigs.Count != 1)
+                throw new ApiException(280, "OCSP response doesn't match request");
+
+            OcspSingleResponse firstSig = (OcspSingleResponse)respSigs[0];
+            if (firstSig.m != 0)
+            {
+                if (firstSig.m == 1)
+                    throw new ApiException(280, "The certificate was revoked. The revocation date is: " + firstSig.K + ". Reason: " + firstSig.p.ToString());
+                else if (firstSig.m == 2)
+                    throw new ApiException(280, "Unknown certificate");
+            }
+
+            return true;
+        }
+    }
+}

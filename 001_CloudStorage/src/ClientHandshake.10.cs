@@ -1,0 +1,383 @@
+using System;
+using System.Security.Cryptography;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+    internal sealed partial class ClientHandshake : HandshakeBase
+    {
+        private async Task RsaKeyExchangeHandler(ByteReader input)
+        {
+            RSAParameters rsaParams = default(RSAParameters);
+            int modulusLength = input.e();
+            rsaParams.Modulus = input.fj(input.b());
+            rsaParams.Exponent = input.fj(input.b());
+            int exponentLength = input.e();
+            // Reads exponentLength - modulusLength bytes starting at modulusLength, the span
+            // between the two positions taken before and after the key fields.
+            byte[] exponentBytes = input.W(modulusLength, exponentLength - modulusLength);
+            string hashAlgorithm = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+            if (bun.ut())
+            {
+                int hashCode = input.b();
+                if (bun.iir.J.fO())
+                {
+                    hashAlgorithm = "SHA256";
+                    if (bun.iio == 2)
+                    {
+                        hashAlgorithm = "SHA384";
+                    }
+                }
+                // With signature algorithms in play, the two-byte code from the peer overrides any
+                // default chosen above. 513, 1025 and 1537 map to SHA1, SHA256 and SHA512.
+                if (hashCode == 513)
+                {
+                    hashAlgorithm = "SHA1";
+                }
+                else if (hashCode == 1025)
+                {
+                    hashAlgorithm = "SHA256";
+                }
+                else if (hashCode == 1537)
+                {
+                    hashAlgorithm = "SHA512";
+                }
+                else
+                {
+                    // An unknown code is only logged, and the default hash chosen earlier stays in
+                    // effect.
+                    jE("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                }
+            }
+            await S(exponentBytes, input, hashAlgorithm, false);
+            // The parameters are stored only after S has finished with the signed bytes.
+            bun.v(rsaParams);
+        }
+
+        private async Task ServerHelloDoneProcessor(int sequence)
+        {
+            jE("ServerHelloDone message received");
+            // State 8 marks that ServerHelloDone has arrived. The Finished and ClientKeyExchange
+            // checks both test for it.
+            buo = 8;
+            pd();
+            try
+            {
+                if (bun.x)
+                {
+                    await pX();
+                }
+                await pZ();
+                if (bun.x)
+                {
+                    await Cq();
+                }
+                await pr();
+                await IH(bun);
+            }
+            finally
+            {
+                await pB();
+            }
+        }
+
+        private async Task FinishedMessageVerifier(ByteReader input, int verifyLength)
+        {
+            if (bwf)
+            {
+                pe();
+            }
+            // A Finished message is accepted only in state 8. In any other state it goes to the
+            // abort path, which throws.
+            if (buo != 8)
+            {
+                await IV("Finished");
+            }
+            byte[] theirVerify = input.fj(verifyLength);
+            cQ("theirVerify", theirVerify);
+            byte[] label = bum.l(false);
+            cQ("label", label);
+            byte[] ourVerify = f(bum, label, false);
+            cQ("ourVerify", ourVerify);
+            // On a mismatch, alert level 2 with description 40 is sent before the exception is
+            // thrown.
+            if (!StringUtil2.mg(ourVerify, theirVerify))
+            {
+                await cM(2, 40);
+                throw new ApiException(286, "Could not verify the Finished message received");
+            }
+            jE("Finished message received and verified successfully");
+        }
+
+        private async Task ClientKeyExchangeSender(ByteReader writer, int protocolVersion)
+        {
+            // ClientKeyExchange is allowed only in state 4 or 8.
+            if (buo != 8 && buo != 4)
+            {
+                await IV("ClientKeyExchange");
+            }
+            int messageType = bun.iir.J.M();
+            // Suite types 1 and 2, types 11 to 15, and all other types each build the key exchange
+            // body in their own way.
+            if (messageType == 1 || messageType == 2)
+            {
+                cY(writer, protocolVersion);
+            }
+            else if (messageType >= 11 && messageType <= 15)
+            {
+                IM(writer);
+            }
+            else
+            {
+                ch(writer, protocolVersion);
+            }
+        }
+
+        private async Task NegotiatedParamsLogger()
+        {
+            string summary = "Negotiated SSL parameters:";
+            summary += " Protocol: ";
+            string protocolName = "";
+            short protocolVersion = bum.iij;
+            switch (protocolVersion)
+            {
+                case 768:
+                    protocolName = "SSL3";
+                    break;
+                case 769:
+                    protocolName = "TLS1";
+                    break;
+                case 770:
+                    protocolName = "TLS1.1";
+                    break;
+                case 771:
+                    protocolName = "TLS1.2";
+                    break;
+                case 772:
+                    protocolName = "TLS1.3";
+                    break;
+                // Any version not listed is reported as an empty name, and that empty name is also
+                // stored as SSLNegotiatedVersion.
+                default:
+                    protocolName = "";
+                    break;
+            }
+            summary += protocolName;
+            CipherSuiteNames cipher = bum.iir.J;
+            // p() is multiplied by 8, so a 16 from p() is reported as 128.
+            summary = summary + " Cipher: " + cipher.v() + " Cipher strength: " + (cipher.p() * 8).ToString();
+            if (!cipher.fE())
+            {
+                summary = summary + " Hash: " + cipher.fI();
+                summary = summary + " Hash Strength: " + StringUtil2.mk(cipher.T(), 4);
+            }
+            string keyExchangeName = "";
+            if (bvp)
+            {
+                keyExchangeName = HostNameMatcher.l(bum.j.v());
+            }
+            else
+            {
+                keyExchangeName = cipher.n();
+            }
+            summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.VA().ToString();
+            if (bvp)
+            {
+                summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.q(bum.Q));
+                summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.q(bum.iiu));
+            }
+            CollectionUtil.j(bvy, "SSLNegotiatedVersion", protocolName);
+            CollectionUtil.j(bvy, "SSLNegotiatedCipher", cipher.v());
+            CollectionUtil.j(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
+            CollectionUtil.j(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
+            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
+            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
+            jE(summary);
+            // State 10 means the handshake is finished. The transcript buffer is released because
+            // it is no longer needed.
+            bup = null;
+            buo = 10;
+            bum.iiw = false;
+            await jy(null);
+        }
+
+        private async Task UnexpectedMessageAborter(string messageName)
+        {
+            // Alert level 2 with description 10 is sent before aborting.
+            await cM(2, 10);
+            jE("Unexpected " + messageName + " message received from peer. Aborting.");
+            throw new ApiException(276, messageName);
+        }
+
+        private async Task CipherSpecSwitcher()
+        {
+            if (C() && !U())
+            {
+                await pA();
+            }
+            else
+            {
+                await pI();
+            }
+        }
+
+        private async Task Ssl2ClientHelloSender()
+        {
+            buo = 0;
+            bvb = null;
+            bup = new ByteReader();
+            bun = Cd();
+            ByteReader writer = new ByteReader();
+            writer.D(0);
+            writer.H((byte)1);
+            bun.iik = CO();
+            writer.fC(bun.iik);
+            jE(Cf());
+            int[] cipherSuites = CipherSuiteNames.C(buz, bun.iik, bvg, buw, CharsetHolder.awi);
+            byte[] random = bun.J;
+            if (random == null)
+            {
+                random = CharsetHolder.awa;
+            }
+            // Each SSL 2 cipher spec takes three bytes, so the length field is the suite count
+            // times 3.
+            writer.D(cipherSuites.Length * 3);
+            writer.D(random.Length);
+            writer.D(16);
+            for (int index = 0; index < cipherSuites.Length; index++)
+            {
+                writer.ff(cipherSuites[index]);
+            }
+            jE(In(cipherSuites));
+            writer.M(random);
+            // The 16 bytes here are cleared and then written in the same step that sends them, so
+            // the hello always carries 16 zero bytes.
+            for (int index2 = 0; index2 < 16; index2++)
+            {
+                bun.C[index2] = 0;
+            }
+            writer.c(bun.C, 16, 16);
+            // The length written into the header leaves out the two header bytes themselves.
+            int recordLength = writer.v() - 2;
+            // SSL 2 two-byte record header: the high bit set marks a header with no padding, and
+            // the low 15 bits hold the length. For example, a 46-byte body gives 46 | 32768 =
+            // 32814.
+            recordLength = recordLength & 32767 | 32768;
+            writer.X(0, recordLength);
+            // The handshake transcript takes the message without its two-byte record header, so
+            // the Finished hash covers only the body.
+            bup.c(writer.I(), 2, writer.v() - 2);
+            await jK(writer);
+            jE("ClientHello (SSL2) message sent");
+        }
+
+        private async Task ClientHelloSender()
+        {
+            buo = 0;
+            bvb = null;
+            // The transcript and state are kept only on a TLS 1.3 retry whose state has not yet
+            // been marked done. In every other case both start fresh.
+            if (!(bup != null && U()) || bun != null && !bun.iiw)
+            {
+                bup = new ByteReader();
+                bun = Cd();
+            }
+            bun.iik = CO();
+            // Outside TLS 1.3, the version offered is also taken as the negotiated version until
+            // the server replies.
+            if (!bvp && !bun.iiw)
+            {
+                bun.iij = bun.iik;
+            }
+            // Under TLS 1.3, the suite list is built for 772 whatever version is offered.
+            N = CipherSuiteNames.C(buz, U() ? 772 : bun.iik, bvg, buw, CharsetHolder.awi);
+            jE(Cf());
+            jE(In(N));
+            ByteReader writer = ph();
+            if (bvj)
+            {
+                cQ("ClientHello", writer.l());
+            }
+            await jQ(writer);
+            jE("ClientHello message sent");
+        }
+
+        private async Task ServerHelloSender(CryptoUtils parameters)
+        {
+            bool isTls13 = CryptoUtils.a(parameters.iij);
+            ByteReader writer = ja(2);
+            if (isTls13)
+            {
+                // TLS 1.3 puts 771 (TLS 1.2) in the legacy version field. The real version goes in
+                // the extension of type 43 further down.
+                writer.D(771);
+            }
+            else
+            {
+                writer.fC(parameters.iij);
+            }
+            writer.M(parameters.iim);
+            writer.q(parameters.J.Length);
+            writer.M(parameters.J);
+            int cipherCode = parameters.iir.J.fW();
+            writer.D(cipherCode);
+            ByteReader extensions = new ByteReader();
+            if (bvp)
+            {
+                writer.q(parameters.iir.g());
+                // Extension type 51 is key_share: a group code, then a length-prefixed public key.
+                extensions.D(51);
+                ByteReader keyShareWriter = new ByteReader();
+                keyShareWriter.D(parameters.j.v());
+                byte[] keyBytes = parameters.j.ut();
+                keyShareWriter.D(keyBytes.Length);
+                keyShareWriter.M(keyBytes);
+                extensions.D(keyShareWriter.v());
+                extensions.M(keyShareWriter.l());
+                // The same buffer is reused for the supported_versions body once the key_share
+                // body has been copied out.
+                keyShareWriter.dz();
+                keyShareWriter.fC(parameters.iij);
+                extensions.D(43);
+                extensions.D(keyShareWriter.v());
+                extensions.M(keyShareWriter.l());
+            }
+            else
+            {
+                writer.q(parameters.iir.g());
+                if (CipherSuiteNames.e(cipherCode))
+                {
+                    ByteReader groupWriter = new ByteReader();
+                    for (int groupIndex = 0; groupIndex < buj.Length; groupIndex++)
+                    {
+                        groupWriter.q(buj[groupIndex]);
+                    }
+                    // Extension 11 carries the point formats from buj. It is sent only for suites
+                    // that e() accepts.
+                    v(extensions, 11, groupWriter.l(), 1);
+                }
+            }
+            int extensionsLength = extensions.v();
+            // When nothing was added, the extensions block and its length prefix are left out
+            // entirely.
+            if (extensionsLength > 0)
+            {
+                writer.D(extensionsLength);
+                writer.M(extensions.l());
+            }
+            await jQ(writer);
+            if (bvj)
+            {
+                cQ("ServerHello", writer.l());
+            }
+            jE("ServerHello message sent");
+        }
+
+        private async Task ServerHelloDoneSender()
+        {
+            ByteReader writer = ja(14);
+            await jQ(writer);
+            jE("ServerHelloDone message sent");
+        }
+    }
+}

@@ -1,0 +1,631 @@
+namespace CloudStorage {
+    internal sealed partial class ClientHandshake : HandshakeBase {
+
+        private void DeriveHandshakeSecrets() {
+            // Cleared first so that, unless it is set again before the check below, the early
+            // secret is extracted from the zero block.
+            SecurityContext.d = null;
+            SecurityContext.j.uE();
+            byte[] sharedSecret = SecurityContext.j.uX();
+            LogHexDump("dhSecret", sharedSecret);
+            SecurityContext.Vy();
+            CipherSuiteNames suite = SecurityContext.iir.J;
+            // The zero block has hash length, e.g. 32 bytes when T() is 32. It stands in for a
+            // missing PSK and is also the input for the master-secret extract.
+            byte[] zeros = new byte[suite.T()];
+            if (SecurityContext.d == null) {
+                SecurityContext.d = zeros;
+            }
+            LogHexDump("PSK", SecurityContext.d);
+            byte[] earlySecret = CipherSuiteNames.l(suite.fj(), SecurityContext.d, zeros);
+            // Key-log lines are written only when KeyLogFile is non-empty, each tagged with the
+            // client random C.
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.C, earlySecret);
+            LogHexDump("Tls13_EarlySecret", earlySecret);
+            byte[] emptyHash = HashFactory.b(suite.fI()).ComputeHash(CharsetHolder.awa);
+            LogHexDump("h0", emptyHash);
+            byte[] derivedSecret = earlySecret;
+            // Derived from the early secret with the hash of the empty input, before being
+            // combined with sharedSecret. The same step on handshakeSecret yields masterDerived.
+            derivedSecret = CipherSuiteNames.e(suite.fj(), earlySecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            LogHexDump("preHandshakeSecret", derivedSecret);
+            byte[] handshakeSecret = CipherSuiteNames.l(suite.fj(), derivedSecret, sharedSecret);
+            LogHexDump("Tls13_HandshakeSecret", handshakeSecret);
+            if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.l());
+            // The transcript is hashed as it stands now. No later handshake message may be
+            // appended before this point, or both handshake traffic secrets change.
+            byte[] transcriptHash = SecurityContext.q(HandshakeMessages.l());
+            LogHexDump("h2", transcriptHash);
+            ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.k, transcriptHash, HostNameMatcher.iii);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ClientHandshakeTrafficSecret);
+            LogHexDump("Tls13_ClientHandshakeTrafficSecret", ClientHandshakeTrafficSecret);
+            ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.j, transcriptHash, HostNameMatcher.iii);
+            if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ServerHandshakeTrafficSecret);
+            LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
+            // Key length comes from p() and IV length from x(), both with an empty context.
+            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            LogHexDump("Tls13_ClientHandshakeKey", clientKey);
+            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            LogHexDump("Tls13_ClientHandshakeIV", clientIv);
+            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            LogHexDump("Tls13_ServerHandshakeKey", serverKey);
+            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            LogHexDump("Tls13_ServerHandshakeIV", serverIv);
+            byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            // Extracting with the zero block gives the master secret.
+            SecurityContext.iil = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
+            LogHexDump("MasterSecret", SecurityContext.iil);
+            SecurityContext.U(clientKey, clientIv);
+            SecurityContext.b(serverKey, serverIv);
+            // Finished keys have hash length and use the same empty context as the keys and IVs.
+            byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            LogHexDump("client_finished_key", clientFinishedKey);
+            byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            LogHexDump("server_finished_key", serverFinishedKey);
+            SecurityContext.T(clientFinishedKey, serverFinishedKey);
+            SecurityContext.l(clientIv, serverIv);
+            SecurityContext.iir.v();
+            SecurityContext.c.v();
+            // The first context becomes PreviousContext; later ones are passed to its D.
+            if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.D(SecurityContext);
+        }
+
+        private void ParseApplicationProtocols(ByteReader reader, int length) {
+            while (length > 0) {
+                int extensionType = reader.b();
+                int extensionLength = reader.b();
+                switch (extensionType) {
+                case 16:
+                    {
+                        int listLength = reader.b();
+                        while (listLength > 0) {
+                            int nameLength = reader.n();
+                            if (NegotiatedProtocol.Length > 0) NegotiatedProtocol += ",";
+                            NegotiatedProtocol += StringUtil2.VY(reader.fj(nameLength));
+                            // Each name has a one-byte length prefix, so a two-character name uses
+                            // 3 bytes of the list. Several names are joined with commas in
+                            // NegotiatedProtocol.
+                            listLength -= nameLength + 1;
+                        }
+                        break;
+                    }
+                default:
+                    {
+                        reader.fj(extensionLength);
+                        break;
+                    }
+                }
+                // Each extension costs a four-byte header (two-byte type, two-byte length) plus
+                // its body, e.g. a 9-byte body takes 13 off length.
+                length -= 4 + extensionLength;
+            }
+        }
+
+        /// <summary>
+        /// Looks ahead for extension 43 without moving the reader: the start position is restored
+        /// in finally, and any read error counts as not found. On success, version[0] holds the
+        /// first two bytes of that extension's data.
+        /// </summary>
+        private bool TryReadSelectedVersion(ByteReader reader, int[] version) {
+            int position = reader.e();
+            try {
+                // Skips a one-byte-length field, a two-byte value and a one-byte value to reach
+                // the extension block.
+                reader.fj(reader.n());
+                reader.b();
+                reader.n();
+                if (reader.a() > 2) {
+                    int extensionsLength = reader.b();
+                    // end is measured from just after the two-byte extensions length.
+                    int end = extensionsLength + reader.e();
+                    while (reader.e() < end) {
+                        int extensionType = reader.b();
+                        int extensionLength = reader.b();
+                        if (extensionType == 43) {
+                            version[0] = reader.b();
+                            return true;
+                        }
+                        reader.fj(extensionLength);
+                    }
+                }
+                return false;
+            }
+            catch (System.Exception) {
+                return false;
+            }
+            finally {
+                reader.W(position);
+            }
+        }
+
+        private void ProcessRsaClientKeyExchange(ByteReader reader, int length) {
+            this.ReportSslStatus("ClientKeyExchange message with rsa encrypted pre-master-secret received");
+            int encryptedLength = length;
+            // When SecurityContext.uX() holds, the ciphertext carries a two-byte length prefix.
+            // Otherwise the whole body of length bytes is the ciphertext.
+            if (SecurityContext.uX()) {
+                encryptedLength = reader.b();
+            }
+            byte[] encrypted = reader.fj(encryptedLength);
+            byte[] preMasterSecret = SecurityContext.U(encrypted);
+            // The expected bytes come from iik. For 771 (0x0303), both majorVersion and
+            // minorVersion are 3.
+            short majorVersion = (byte) (SecurityContext.iik >> 8);
+            short minorVersion = (byte) (SecurityContext.iik & 255);
+            // A wrong version in the first two bytes does not abort here. A random 48-byte secret
+            // replaces it, so the handshake goes on and the failure shows up later, when the two
+            // sides' master secrets differ.
+            if (preMasterSecret[0] != majorVersion || !(preMasterSecret[1] == minorVersion)) { preMasterSecret = HashFactory.mm(48); this.ReportSslStatus("Failed to decrypt Client RSA pre-master-secret, generating new random one"); }
+            this.SetMasterSecret(preMasterSecret);
+            // preMasterSecret must not be cleared before SetMasterSecret has derived the master
+            // secret from it.
+            ClearBuffer(preMasterSecret);
+        }
+
+        private void ProcessDhClientKeyExchange(ByteReader reader, int length) {
+            this.ReportSslStatus("ClientKeyExchange with client's diffie-hellman public key received");
+            // The DH key has a two-byte length prefix, while the ECDH key below has a one-byte
+            // one. An empty key raises 276 without a certificate and 278 with one.
+            byte[] publicKey = reader.fj(reader.b());
+            if (publicKey.Length != 0) {
+                SecurityContext.j.uj(publicKey);
+            }
+            else {
+                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
+                throw new ApiException(278, "Certificates with Fixed Diffie-Hellman keys not supported at this time");
+            }
+            byte[] preMasterSecret = SecurityContext.j.uQ();
+            // Unlike the ECDH path, the DH secret passes through TlsContext.F before the master
+            // secret is set.
+            this.SetMasterSecret(TlsContext.F(preMasterSecret));
+            ClearBuffer(preMasterSecret);
+        }
+
+        private void ProcessEcdhClientKeyExchange(ByteReader reader) {
+            this.ReportSslStatus("ClientKeyExchange with client's Elliptic Curve Diffie-Hellman public key received");
+            // Only the low byte counts, so the key is at most 255 bytes.
+            int keyLength = reader.n() & 255;
+            byte[] publicKey = reader.fj(keyLength);
+            if (publicKey.Length != 0) {
+                SecurityContext.j.uj(publicKey);
+            }
+            else {
+                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
+                throw new ApiException(278, "Certificates with Fixed Elliptic Curve Diffie-Hellman keys not supported at this time");
+            }
+            byte[] preMasterSecret;
+            // For suite kinds 13 and 14, the key from Certificate is handed to the exchange before
+            // the secret is computed.
+            if (SecurityContext.iir.J.M() == 14 || SecurityContext.iir.J.M() == 13) {
+                ServerKey serverKey = (ServerKey) ChainValidator.S(Certificate);
+                ((IKeyExchange) (object) (SecurityContext.j)).n(serverKey);
+            }
+            preMasterSecret = SecurityContext.j.uQ();
+            this.SetMasterSecret(preMasterSecret);
+            ClearBuffer(preMasterSecret);
+        }
+
+        private ByteReader BuildClientHello() {
+            ByteReader hello = this.CreateEmptyRecord(1);
+            hello.fC(SecurityContext.iik);
+            hello.M(SecurityContext.C);
+            if (SecurityContext.J != null) {
+                hello.q(SecurityContext.J.Length);
+                hello.M(SecurityContext.J);
+            }
+            else {
+                hello.q(0);
+            }
+            // Two bytes per suite, so 5 suites give a list length of 10.
+            hello.D(this.CipherSuites.Length * 2);
+            for (int index = 0; index < this.CipherSuites.Length; index++) {
+                hello.D(this.CipherSuites[index]);
+            }
+            // A one-entry compression list holding only 0.
+            hello.q(1);
+            hello.q(0);
+            ByteReader extensions = this.BuildExtensions();
+            // The extensions length is written even when zero; the bytes follow only when there
+            // are some.
+            hello.D(extensions.v());
+            if (extensions.v() > 0) {
+                hello.M(extensions.l());
+            }
+            return hello;
+        }
+
+        /// <summary>
+        /// The outer length counts the inner prefix too: 3 data bytes with lengthSize 1 give outer
+        /// 4 and inner 3. Any lengthSize other than 1 writes a two-byte inner length.
+        /// </summary>
+        private void WriteExtension(ByteReader output, int type, byte[] data, int lengthSize) {
+            output.D(type);
+            output.D(data.Length + lengthSize);
+            if (lengthSize == 1) {
+                output.q(data.Length);
+            }
+            else {
+                output.D(data.Length);
+            }
+            output.M(data);
+        }
+
+        private ByteReader BuildExtensions() {
+            ByteReader extensions = new ByteReader();
+            // Versions are listed highest first. 772 (0x0304) is always offered once this flag is
+            // set, and each older one only with its own flag. SupportedVersions mirrors the list
+            // sent.
+            if (IsVersionFlagSet()) {
+                ByteReader versions = new ByteReader();
+                SupportedVersions.Clear();
+                versions.D(772);
+                SupportedVersions.Add(772);
+                if (this.IsSignatureFlagSet()) {
+                    versions.D(771);
+                    SupportedVersions.Add(771);
+                }
+                if (this.IsHashFlagSet()) {
+                    versions.D(770);
+                    SupportedVersions.Add(770);
+                }
+                if (this.IsCipherFlagSet()) {
+                    versions.D(769);
+                    SupportedVersions.Add(769);
+                }
+                if (this.IsKeyExchangeFlagSet()) {
+                    versions.D(768);
+                    SupportedVersions.Add(768);
+                }
+                this.WriteExtension(extensions, 43, versions.l(), 1);
+                ByteReader groups = new ByteReader(), keyShares = new ByteReader();
+                string[] groupNames = StringUtil2.J(KeyExchangeGroups, ",", true, false);
+                KeyExchanges.Clear();
+                KeyShareGroupIds.Clear();
+                for (int index = 0; index < groupNames.Length; index++) {
+                    string groupName = groupNames[index];
+                    int groupId = HostNameMatcher.a(groupName);
+                    KeyShareGroupIds.Add(groupId);
+                    groups.D(groupId);
+                    bool sendShare = PreferredKeyGroups.Contains(groupName);
+                    // With iiw set, PreferredKeyGroups is ignored and only the group equal to
+                    // SecurityContext.iix gets a key share.
+                    if (SecurityContext.iiw) {
+                        sendShare = groupId == SecurityContext.iix;
+                    }
+                    if (sendShare) {
+                        KeyExchange keyExchange; IKeyExchange ecdh;
+                        if (IsSupportedNamedGroup(groupId)) {
+                            keyExchange = KeyExchange.W();
+                            ecdh = (IKeyExchange) (object) keyExchange;
+                            ecdh.C(groupId, true);
+                            ecdh.n();
+                        } else {
+                            keyExchange = KeyExchange.H();
+                            keyExchange.l(false, groupId, true);
+                        }
+                        KeyExchanges.Add(keyExchange);
+                        // Each share is a group id, a two-byte key length, then the key.
+                        keyShares.D(groupId);
+                        byte[] publicKey = keyExchange.ut();
+                        keyShares.D(publicKey.Length);
+                        keyShares.M(publicKey);
+                        LogHexDump("send keyshare pbk", publicKey);
+                        if (SecurityContext.iiw) {
+                            // Stopping here also leaves every later group out of groups and
+                            // KeyShareGroupIds, so with iiw set the supported-groups extension
+                            // ends at the group that got a share.
+                            break;
+                        }
+                    }
+                }
+                this.WriteExtension(extensions, 10, groups.l(), 2);
+                this.WriteExtension(extensions, 51, keyShares.l(), 2);
+                // 44 is sent only with iiw set and SecurityContext.A present, as raw bytes behind
+                // a two-byte length.
+                if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.A != null) {
+                    this.WriteExtension(extensions, 44, SecurityContext.A, 2);
+                }
+                ByteReader pskModes = new ByteReader();
+                // A single mode, value 1, behind a one-byte list length.
+                pskModes.q(1);
+                this.WriteExtension(extensions, 45, pskModes.l(), 1);
+            }
+            if (IsIpAddress(ServerName)) {
+                byte[] hostBytes = StringUtil2.Vf(ServerName);
+                extensions.D(0);
+                // Extension length is name + 1 (name type) + 2 (name length) + 2 (list length), so
+                // an 11-byte name gives 16, then 14 for the list.
+                extensions.D(hostBytes.Length + 1 + 2 + 2);
+                extensions.D(hostBytes.Length + 1 + 2);
+                extensions.q(0);
+                extensions.D(hostBytes.Length);
+                extensions.M(hostBytes);
+            }
+            // With the version flag, the signature list comes from SignatureAlgorithms. Otherwise
+            // the curve, point-format and SignatureAlgorithmsLegacy extensions are built instead.
+            if (IsVersionFlagSet()) {
+                ByteReader schemes = new ByteReader();
+                string[] schemeNames = StringUtil2.J(SignatureAlgorithms, ",", true, false);
+                for (int index = 0; index < schemeNames.Length; index++) {
+                    schemes.D(HostNameMatcher.D(schemeNames[index]));
+                }
+                this.WriteExtension(extensions, 13, schemes.l(), 2);
+            }
+            else {
+                bool hasEccSuites = CipherSuiteNames.H(this.CipherSuites);
+                if (hasEccSuites) {
+                    ByteReader curves = new ByteReader();
+                    string[] curveNames = StringUtil2.J(SupportedGroups, ",", true, false);
+                    for (int index = 0; index < curveNames.Length; index++) {
+                        int curveId = HostNameMatcher.a(curveNames[index]);
+                        curves.D(curveId);
+                    }
+                    this.WriteExtension(extensions, 10, curves.l(), 2);
+                    curves.dz();
+                    for (int index = 0; index < ClientHandshake.PointFormats.Length; index++) {
+                        curves.q(ClientHandshake.PointFormats[index]);
+                    }
+                    this.WriteExtension(extensions, 11, curves.l(), 1);
+                }
+                if (this.IsSignatureFlagSet() && !StringUtil2.VH(SignatureAlgorithmsLegacy)) {
+                    byte[] algorithms = ParseSignatureAlgorithmList(SignatureAlgorithmsLegacy);
+                    if (algorithms.Length != 0) {
+                        // Written by hand with a two-byte inner length. Nothing is sent when the
+                        // parsed list is empty.
+                        extensions.D(13);
+                        extensions.D(algorithms.Length + 2);
+                        extensions.D(algorithms.Length);
+                        extensions.M(algorithms);
+                    }
+                }
+            }
+            if (!StringUtil2.VH(ApplicationProtocols)) {
+                string[] protocols = StringUtil2.mf(ApplicationProtocols, ",");
+                if (protocols.Length != 0) {
+                    ByteReader protocolList = new ByteReader();
+                    for (int index = 0; index < protocols.Length; index++) {
+                        // Names longer than 255 are dropped, since each carries a one-byte length.
+                        if (protocols[index].Length > 255) {
+                            continue;
+                        }
+                        protocolList.H((byte) (protocols[index].Length & 255));
+                        protocolList.M(StringUtil2.Vu(protocols[index]));
+                    }
+                    byte[] protocolBytes = protocolList.l();
+                    extensions.D(16);
+                    extensions.D(protocolBytes.Length + 2);
+                    extensions.D(protocolBytes.Length);
+                    extensions.M(protocolBytes);
+                }
+            }
+            // Renegotiation info goes out only when the version flag is clear.
+            if (SendRenegotiationInfo && !IsVersionFlagSet()) {
+                this.WriteExtension(extensions, 65281, RenegotiationInfo, 1);
+            }
+            if (SendExtraExtension && QuicTransportParameters != null) {
+                // Written with the outer length only, so QuicTransportParameters must hold the
+                // body without an inner length.
+                extensions.D(57);
+                extensions.D(QuicTransportParameters.Length);
+                extensions.M(QuicTransportParameters);
+            }
+            // ExtraExtensions are appended as is, so they must already carry their own type and
+            // length headers.
+            if (ExtraExtensions != null && ExtraExtensions.Length != 0) extensions.M(ExtraExtensions);
+            return extensions;
+        }
+
+        private void RestoreHandshakeState(TlsContext context) {
+            context.iir.v(context.iir.J.fW());
+            context.c.v(context.c.J.fW());
+            context.U(context.O, context.iit);
+            context.b(context.f, context.W);
+            context.l(context.iit, context.W);
+            context.iir.v();
+            context.c.v();
+        }
+
+        private byte[] GetHandshakeBytes() {
+            return HandshakeMessages.l();
+        }
+
+        private byte[] ComputeVerifyData(TlsContext context, byte[] senderLabel, bool fromClient) {
+            byte[] masterSecret = context.iil;
+            byte[] messages = GetHandshakeBytes();
+            LogHexDump("masterSecret", masterSecret);
+            LogHexDump("data for hsMessages", messages);
+            // Three paths: a combined MD5/SHA-1 digest, a value from the sending side's suite over
+            // the transcript hash, or PreviousContext.S over the transcript hash.
+            if (context.uQ()) {
+                return ComputeMd5Sha1Prf(senderLabel, masterSecret, messages);
+            }
+            else if (context.uE()) {
+                byte[] hash = context.q(messages);
+                LogHexDump("hash", hash);
+                CipherSuiteNames macSuite = context.p(fromClient);
+                LogHexDump("cipher hmac base key", macSuite.fC());
+                return macSuite.x(hash);
+            }
+            else {
+                byte[] digest = context.q(messages);
+                CipherSuiteNames suite = context.c.J;
+                // If c has no suite yet, the iir suite supplies fk().
+                if (suite == null) suite = context.iir.J;
+                return PreviousContext.S(masterSecret, senderLabel, digest, suite.fk());
+            }
+        }
+
+        /// <summary>
+        /// Each digest is H(masterSecret, second constant, H(messages, sender, masterSecret, first
+        /// constant)). A null sender is left out of the inner hash.
+        /// </summary>
+        private byte[] ComputeMd5Sha1Prf(byte[] sender, byte[] masterSecret, byte[] messages) {
+            System.Security.Cryptography.HashAlgorithm md5 = HashFactory.I("MD5");
+            System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.I("SHA1");
+            ByteReader data = new ByteReader();
+            data.M(messages);
+            if (sender != null) {
+                data.M(sender);
+            }
+            data.M(masterSecret);
+            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.l(), CipherSuiteNames.ihl));
+            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.l(), CipherSuiteNames.ihm));
+            return HostNameMatcher.C(md5Hash, sha1Hash);
+        }
+
+        private void SetMasterSecret(byte[] preMasterSecret) {
+            LogHexDump("pre-master-secret", preMasterSecret);
+            // Both paths request 48 bytes. The key-log line pairs the result with the client
+            // random.
+            SecurityContext.iil = SecurityContext.uX() ? ComputeExtendedMasterSecret(preMasterSecret) : this.ComputeMasterSecret(preMasterSecret);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_RANDOM", SecurityContext.C, SecurityContext.iil);
+            LogHexDump("master-secret", SecurityContext.iil);
+            this.ReportSslStatus("Master Secret Key generated");
+        }
+
+        private byte[] ComputeExtendedMasterSecret(byte[] preMasterSecret) {
+            byte[] label = HostNameMatcher.o;
+            byte[] clientRandom = SecurityContext.C;
+            LogHexDump("client-random", clientRandom);
+            byte[] serverRandom = SecurityContext.iim;
+            LogHexDump("server-random", serverRandom);
+            byte[] seed = HostNameMatcher.K(label, clientRandom, serverRandom);
+            return SecurityContext.AA(preMasterSecret, seed, 48);
+        }
+
+        private byte[] ComputeMasterSecret(byte[] preMasterSecret) {
+            byte[] clientRandom = SecurityContext.C;
+            LogHexDump("client-random", clientRandom);
+            byte[] serverRandom = SecurityContext.iim;
+            LogHexDump("server-random", serverRandom);
+            byte[] seed = HostNameMatcher.C(clientRandom, serverRandom);
+            return SecurityContext.AA(preMasterSecret, seed, 48);
+        }
+
+        private byte[] HashWithFinal(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] final) {
+            // Initialize resets the instance, so the same md5 or sha1 object can serve both the
+            // inner and the outer hash.
+            hash.Initialize();
+            hash.TransformBlock(data, 0, data.Length, data, 0);
+            hash.TransformFinalBlock(final, 0, final.Length);
+            return HashFactory.C(hash);
+        }
+
+        private byte[] HashWithSeed(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] seed, byte[] final) {
+            hash.Initialize();
+            hash.TransformBlock(data, 0, data.Length, data, 0);
+            hash.TransformBlock(seed, 0, seed.Length, seed, 0);
+            hash.TransformFinalBlock(final, 0, final.Length);
+            return HashFactory.C(hash);
+        }
+
+        /// <summary>
+        /// Session values are applied after PreviousContext's, so a resumable session for
+        /// ServerName wins. Only the local random is filled: C on a client, iim on a server.
+        /// </summary>
+        private TlsContext CreateContext() {
+            TlsContext context = new TlsContext();
+            context.iir.g(EnableRecordProtection);
+            context.c.g(EnableRecordProtection);
+            context.M = IsClient;
+            context.iij = 769;
+            context.iip = Certificate;
+            if (PreviousContext != null) {
+                context.J = PreviousContext.J;
+                context.iin = PreviousContext.iin;
+                context.iil = PreviousContext.iil;
+            }
+            if (Session != null && Session.n()) {
+                if (CanResumeSession && Session.q(ServerName)) {
+                    context.J = Session.H();
+                    context.iil = Session.q();
+                    this.ReportSslStatus("Resuming previous SSL session.");
+                }
+            }
+            ByteReader random = new ByteReader();
+            random.fu(MonotonicClock.v() / 1000L);
+            random.fI(28);
+            if (IsClient) {
+                context.C = random.l();
+            }
+            else {
+                context.iim = random.l();
+            }
+            return context;
+        }
+
+        private void DeriveKeyBlock(TlsContext context) {
+            byte[] masterSecret = context.iil;
+            CipherSuiteNames suite = context.iir.J;
+            // The key-block seed puts the server random first, the reverse of the master-secret
+            // seed.
+            byte[] label = context.uQ() ? CharsetHolder.awa : HostNameMatcher.P;
+            byte[] seed = HostNameMatcher.C(context.iim, context.C);
+            if (suite.fE()) {
+                // Two keys plus two 4-byte IVs, so 16-byte keys give a 40-byte block. No MAC keys
+                // are taken, and the IV passed with each key is empty.
+                byte[] keyBlock = context.S(masterSecret, label, seed, 2 * (suite.p() + 4));
+                LogHexDump("Key Block", keyBlock);
+                ByteReader reader = new ByteReader(keyBlock);
+                byte[] clientKey = reader.fj(suite.p());
+                byte[] serverKey = reader.fj(suite.p());
+                byte[] clientIv = reader.fj(4);
+                byte[] serverIv = reader.fj(4);
+                context.U(clientKey, CharsetHolder.awa);
+                context.b(serverKey, CharsetHolder.awa);
+                context.l(clientIv, serverIv);
+            }
+            else {
+                // A fixed 256 bytes, read in order: two MAC keys, two encryption keys, two IVs.
+                // For example, 20+20+16+16+16+16 = 104 bytes are used.
+                byte[] keyBlock = context.S(masterSecret, label, seed, 256);
+                LogHexDump("Key Block", keyBlock);
+                ByteReader reader = new ByteReader(keyBlock);
+                byte[] clientMacKey = reader.fj(suite.T());
+                LogHexDump("Client MAC Key", clientMacKey);
+                byte[] serverMacKey = reader.fj(suite.T());
+                LogHexDump("Server MAC Key", serverMacKey);
+                byte[] clientKey = reader.fj(suite.p());
+                byte[] serverKey = reader.fj(suite.p());
+                // When fx() holds, final keys of length Y() are re-derived with the client random
+                // first. The IVs then come from a separate 2*x() block, not from the key block.
+                if (suite.fx()) {
+                    seed = HostNameMatcher.C(context.C, context.iim);
+                    clientKey = context.S(clientKey, HostNameMatcher.y, seed, suite.Y());
+                    serverKey = context.S(serverKey, HostNameMatcher.e, seed, suite.Y());
+                    reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.G, seed, 2 * suite.x()));
+                }
+                byte[] clientIv = reader.fj(suite.x());
+                byte[] serverIv = reader.fj(suite.x());
+                LogHexDump("Client Encryption Key", clientKey);
+                LogHexDump("Server Encryption Key", serverKey);
+                LogHexDump("Client IV", clientIv);
+                LogHexDump("server IV", serverIv);
+                context.T(clientMacKey, serverMacKey);
+                context.U(clientKey, clientIv);
+                context.b(serverKey, serverIv);
+            }
+        }
+
+        /// <summary>
+        /// Versions 768 to 771 each need their own flag. With the version flag set, 771 is accepted
+        /// regardless, plus whatever TlsContext.a accepts.
+        /// </summary>
+        private bool IsVersionSupported(short version) {
+            if (version == 768 && this.IsKeyExchangeFlagSet()) return true;
+            if (version == 769 && this.IsCipherFlagSet()) return true;
+            if (version == 770 && this.IsHashFlagSet()) return true;
+            if (version == 771 && this.IsSignatureFlagSet()) return true;
+            if (IsVersionFlagSet()) {
+                return TlsContext.a(version) || version == 771;
+            }
+            return false;
+        }
+
+        private void WriteEncryptedRecord(byte[] data, ByteReader output, long sequence, byte contentType) {
+            // PreviousContext must be set; its c state is used to build the record.
+            byte[] record = ProtectRecord(PreviousContext.c, data, 0, data.Length, sequence, contentType);
+            output.M(record);
+        }
+    }
+}

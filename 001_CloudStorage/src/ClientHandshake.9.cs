@@ -1,0 +1,424 @@
+using System;
+using System.Security.Cryptography;
+
+namespace CloudStorage
+{
+    internal sealed partial class ClientHandshake : HandshakeBase
+    {
+        public async global::System.Threading.Tasks.Task OnCertificate(ByteReader reader, int startIndex)
+        {
+            jE("Certificate message received");
+
+            if (bvp)
+            {
+                if (buo != 3 && buo != 31)
+                    await IV("Certificate");
+            }
+            else if (buk && buo != 1 || !buk && buo != 3)
+            {
+                await IV("Certificate");
+            }
+
+            int bytesRead = 0;
+            // This branch reads a one-byte length and then a context field ahead of the
+            // certificate list. The field is read only to move past it.
+            if (bvp)
+            {
+                int entryCount = reader.n();
+                bytesRead++;
+                byte[] keyData = reader.fj(entryCount);
+                bytesRead += entryCount;
+            }
+            ObjectList2 certificateList = new ObjectList2();
+            int totalLength = reader.r();
+            bytesRead += 3;
+            int consumed = 0;
+            // Each entry costs a 3-byte length plus its bytes; with bvp it also has a 2-byte
+            // extensions block. A zero-length entry adds only 3 to consumed.
+            while (consumed < totalLength)
+            {
+                int certLength = reader.r();
+                consumed += 3;
+                if (certLength > 0)
+                {
+                    byte[] certBytes = reader.fj(certLength);
+                    certificateList.Add(certBytes);
+                    consumed += certLength;
+                    if (bvp)
+                    {
+                        int contentLength = reader.b();
+                        consumed += 2;
+                        if (contentLength > 0)
+                        {
+                            ObjectList2 extensionList = new ObjectList2();
+                            ObjectList2 extensionData = new ObjectList2();
+                            int extensionsLength = e(reader, 2, 2, 2, extensionList, extensionData);
+                            consumed += extensionsLength;
+                            if (contentLength != extensionsLength)
+                                await c(50, "Invalid contentLen");
+                        }
+                    }
+                    // The loop keeps going only while S() is true; otherwise parsing stops after
+                    // the first certificate and ignores the remaining bytes.
+                    if (S())
+                        certBytes = null;
+                    else
+                        break;
+                }
+            }
+            // Only the first entry, the end-entity certificate, becomes iin; the full list still
+            // goes to cP for chain processing.
+            if (certificateList.Count > 0)
+                bun.iin = new CertificateHandle((byte[])certificateList[0]);
+            // In server mode with client authentication required, an empty list is a hard failure.
+            if (bun.iin == null && !buk && buq)
+                throw new ApiException(276, "Client did not send any certificates and SSLAuthenticateClients is true");
+            await cP(bun.iin, certificateList);
+            // Key exchange types 13 and 14 take the static ECDH key from the certificate itself,
+            // so no ServerKeyExchange follows; see OnServerKeyExchange, which rejects it for these
+            // types.
+            if (bun.iir.J.M() == 13 || bun.iir.J.M() == 14)
+            {
+                HandshakeHashContext keyHolder = HandshakeHashContext.W();
+                EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
+                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.S(bun.iin);
+                keyParams.D(certWrapper);
+                bun.j = keyHolder;
+                keyHolder = null;
+                keyParams = null;
+                certWrapper = null;
+            }
+            // In the other mode without bvp, state stays put so the next message is checked
+            // against the earlier state.
+            if (!buk || bvp)
+                buo = 4;
+        }
+
+        public async global::System.Threading.Tasks.Task OnCertificateVerify(ByteReader reader, int sequence)
+        {
+            jE("CertificateVerify message received");
+            if (buo != 4)
+                await IV("CertificateVerify");
+            string sigAlgName = "";
+            if (bun.ut() || bun.uE())
+            {
+                int sigScheme = reader.b();
+                if (bun.uE())
+                    bun.iiu = sigScheme;
+                else
+                    sigAlgName = IT(sigScheme);
+                if (bvj)
+                    Iz("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
+            }
+            byte[] signature = reader.fj(reader.b());
+            cQ("signature", signature);
+            byte[] handshakeData = pt();
+            cQ("data for h2 : hsMessages", handshakeData);
+            bool isRsa = bun.iin.vm() == 1;
+            // Fallback when no scheme was sent: RSA uses MD5SHA1 and others SHA1, unless iio
+            // selects SHA256 (1) or SHA384 (2) for RSA.
+            if (sigAlgName.Length == 0)
+            {
+                sigAlgName = (isRsa ? "MD5SHA1" : "SHA1");
+                if (isRsa && bun.iio == 1)
+                    sigAlgName = "SHA256";
+                if (isRsa && bun.iio == 2)
+                    sigAlgName = "SHA384";
+            }
+            byte[] toVerify = null;
+            // Here R builds the input from iil and the transcript. It is not logged, unlike the
+            // hashed forms.
+            if (bun.uQ())
+            {
+                toVerify = R(null, bun.iil, handshakeData);
+            }
+            else
+            {
+                if (bun.uE())
+                {
+                    // With uE the scheme stored above names the algorithm and replaces any
+                    // sigAlgName chosen from the fallback.
+                    sigAlgName = HostNameMatcher.v(bun.iiu);
+                    toVerify = bun.r(handshakeData, false);
+                }
+                else
+                {
+                    var hashAlgorithm = Base64Decoder.I(sigAlgName);
+                    toVerify = hashAlgorithm.ComputeHash(handshakeData);
+                }
+                cQ("toVerify", toVerify);
+            }
+            if (!bun.Ay(toVerify, signature, sigAlgName))
+            {
+                jE("Could not validate client certificate verify message");
+                throw new ApiException(276, "Could not verify certificate verify signature");
+            }
+            buo = 8;
+        }
+
+        public async global::System.Threading.Tasks.Task OnServerKeyExchange(ByteReader reader, int index)
+        {
+            jE("ServerKeyExchange message received");
+
+            if (buo != 1)
+                await IV("ServerKeyExchange");
+
+            int keyExchangeType = bun.iir.J.M();
+            switch (keyExchangeType)
+            {
+                case 1:
+                case 2:
+                    await cf(reader, index);
+                    break;
+                case 11:
+                case 12:
+                case 15:
+                    await cj(reader, index);
+                    break;
+                case 13:
+                case 14:
+                    // These types use the certificate's fixed ECDH key, so this message is out of
+                    // order for them.
+                    await IV("ServerKeyExchange");
+                    break;
+                default:
+                    await cc(reader, index);
+                    break;
+            }
+        }
+
+        public async global::System.Threading.Tasks.Task OnCertificateRequest13(ByteReader reader, int remainingLength)
+        {
+            jE("CertificateRequest message received");
+            if (buo != 31)
+            {
+                await IV("CertificateRequest");
+            }
+            // The request context length is a single byte, so remainingLength drops by one plus
+            // that length.
+            byte extensionsLength = reader.n();
+            remainingLength--;
+            bun.iiv = reader.fj(extensionsLength);
+            remainingLength -= extensionsLength;
+            ByteReader extensionReader = new ByteReader();
+            while (remainingLength > 0)
+            {
+                int extensionDataLength = reader.b();
+                extensionReader.C(reader.fj(extensionDataLength));
+                // Each extension removes its 2-byte length and its body; a negative result means
+                // the declared sizes overran the message.
+                remainingLength = remainingLength - 2 - extensionDataLength;
+                if (remainingLength < 0)
+                {
+                    await c(40, "Failed to parse the extensions of CertificateRequest.");
+                    return;
+                }
+                // The first two bytes of the extension body are its type, so this value is the
+                // type and not a list length.
+                int schemeListLength = extensionReader.b();
+                int extensionType = schemeListLength;
+                if (extensionType == 13)
+                {
+                    // The inner list length must equal the bytes left in the extension; otherwise
+                    // the scheme list is rejected.
+                    if (extensionReader.b() != extensionReader.a())
+                    {
+                        await c(40, "Invalid signature schemes: bad length.");
+                        return;
+                    }
+                    ObjectList2 supportedSchemes = new ObjectList2();
+                    O(extensionReader, 2, 2, supportedSchemes);
+                    ObjectList2 ourSchemes = I(bur, bvr);
+                    if (ourSchemes.Count == 0)
+                    {
+                        await c(40, "Invalid signature schemes: " + bvr);
+                    }
+                    int selectedScheme = 0;
+                    // Peer order wins: the first peer scheme that we also support is chosen, so a
+                    // peer preference is respected.
+                    for (int outerIndex = 0; outerIndex < supportedSchemes.Count; outerIndex++)
+                    {
+                        int peerScheme = (int)supportedSchemes[outerIndex];
+                        for (int innerIndex = 0; innerIndex < ourSchemes.Count; innerIndex++)
+                        {
+                            if (peerScheme == (int)ourSchemes[innerIndex])
+                            {
+                                selectedScheme = peerScheme;
+                                break;
+                            }
+                        }
+                        if (selectedScheme > 0)
+                        {
+                            break;
+                        }
+                    }
+                    // Zero means no match because real scheme codes are positive.
+                    if (selectedScheme == 0)
+                    {
+                        await c(109, "No matching signature scheme.");
+                    }
+                    if (bvj)
+                        Iz("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(selectedScheme));
+                    bun.Q = selectedScheme;
+                }
+                else
+                {
+                    jE("Unknown extention \"" + schemeListLength + "\" in the CertificateRequest, ignore it.");
+                }
+            }
+            // State 3 then lets OnCertificate accept the server certificate.
+            buo = 3;
+            bun.x = true;
+        }
+
+        public async global::System.Threading.Tasks.Task OnCertificateRequest(ByteReader reader, int index)
+        {
+            jE("CertificateRequest message received");
+            if (buo != 1)
+            {
+                await IV("CertificateRequest");
+            }
+
+            // Only a one-byte count is read, so the mask has no effect and count is at most 255.
+            int count = reader.n() & 65535;
+            int[] schemes = new int[count];
+            for (int schemeIndex = 0; schemeIndex < count; schemeIndex++)
+            {
+                schemes[schemeIndex] = reader.n();
+            }
+            int extensionLength = reader.b();
+            reader.fj(extensionLength);
+            bun.x = true;
+        }
+
+        public async global::System.Threading.Tasks.Task OnServerEcdhKeyExchange(ByteReader reader, int index)
+        {
+            HandshakeHashContext group = HandshakeHashContext.W();
+            int startPosition = reader.e();
+            byte curveType = reader.n();
+            if (curveType == 3)
+            {
+                int namedCurve = reader.b() & 65535;
+                jE("Selected Group: " + HostNameMatcher.l(namedCurve));
+                byte[] pointBytes = reader.fj(reader.n() & 255);
+                EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
+                ecParams.C(namedCurve, false);
+                ecParams.uj(pointBytes);
+                pointBytes = null;
+                ecParams = null;
+            }
+            else
+            {
+                throw new ApiException("Unsupported curve type: " + curveType);
+            }
+            // The signed parameters are exactly the bytes from the curve type through the point,
+            // so the span is measured before the signature fields are read.
+            int endPosition = reader.e();
+            int length = endPosition - startPosition;
+            byte[] publicKey = reader.W(startPosition, length);
+            if (!bun.iir.J.fp())
+            {
+                bool useSha2 = false;
+                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+                if (bun.ut())
+                {
+                    int hashValue = reader.n();
+                    // Packs the hash byte (high) and signature byte (low) into one code; e.g. 0x08
+                    // then 0x04 gives 0x0804 = 2052. Codes with high byte 0x08 are TLS 1.3 style
+                    // schemes, not hash/signature pairs.
+                    int sigAlgCode = (hashValue << 8) | reader.n();
+                    // Bytes 2 to 6 are TLS 1.2 hash identifiers and take precedence; an 0x08xx
+                    // code only reaches the later branches because 8 matches none of them.
+                    if (hashValue == 2)
+                        hashName = "SHA1";
+                    else if (hashValue == 3)
+                        hashName = "SHA224";
+                    else if (hashValue == 4)
+                        hashName = "SHA256";
+                    else if (hashValue == 5)
+                        hashName = "SHA384";
+                    else if (hashValue == 6)
+                        hashName = "SHA512";
+                    else if (sigAlgCode == 2052 || sigAlgCode == 2057)
+                    {
+                        hashName = "SHA256";
+                        useSha2 = true;
+                    }
+                    else if (sigAlgCode == 2053 || sigAlgCode == 2058)
+                    {
+                        hashName = "SHA384";
+                        useSha2 = true;
+                    }
+                    else if (sigAlgCode == 2054 || sigAlgCode == 2059)
+                    {
+                        hashName = "SHA512";
+                        useSha2 = true;
+                    }
+                    else
+                    {
+                        // An unknown code is only logged; hashName keeps its earlier default and
+                        // verification still runs with it.
+                        jE("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(sigAlgCode));
+                    }
+                }
+                await S(publicKey, reader, hashName, useSha2);
+                hashName = null;
+            }
+            bun.j = group;
+        }
+
+        public async global::System.Threading.Tasks.Task OnServerDhKeyExchange(ByteReader reader, int index)
+        {
+            HandshakeHashContext dhParams = HandshakeHashContext.H();
+            int startPosition = reader.e();
+            dhParams.e(reader.fj(reader.b()));
+            dhParams.v(reader.fj(reader.b()));
+            dhParams.uj(reader.fj(reader.b()));
+            // p is a byte array, so Length * 8 is its bit size; e.g. 128 bytes gives 1024 bits,
+            // which passes. bvg skips the check.
+            if (!bvg && dhParams.p().Length * 8 < 1024)
+            {
+                // An alert is sent before throwing so the peer learns why the handshake stopped.
+                await cM(2, 47);
+                throw new ApiException(286, "Received a weak ephemeral Diffie-Hellman key (less than 1024 bits) in Server Key Exchange handshake message.");
+            }
+            int endPosition = reader.e();
+            // Likewise covers p, g and Ys only; the signature fields that follow are excluded from
+            // the bytes passed to S.
+            int length = endPosition - startPosition;
+            byte[] signature = reader.W(startPosition, length);
+            if (!bun.iir.J.fp())
+            {
+                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+                if (bun.ut())
+                {
+                    int hashCode = reader.b();
+                    // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio
+                    // is 2, before the explicit code overrides it.
+                    if (bun.iir.J.fO())
+                    {
+                        hashName = "SHA256";
+                        if (bun.iio == 2)
+                            hashName = "SHA384";
+                    }
+                    // 16-bit hash/signature pairs: 513 = 0x0201, 1025 = 0x0401, 1537 = 0x0601, all
+                    // with signature byte 1. Other values only log and keep the hash chosen above.
+                    if (hashCode == 513)
+                        hashName = "SHA1";
+                    else if (hashCode == 1025)
+                        hashName = "SHA256";
+                    else if (hashCode == 1537)
+                        hashName = "SHA512";
+                    else
+                    {
+                        jE("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                    }
+                }
+                await S(signature, reader, hashName, false);
+                hashName = null;
+            }
+            bun.j = dhParams;
+        }
+    }
+
+}

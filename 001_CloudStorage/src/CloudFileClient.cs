@@ -1,0 +1,2208 @@
+using System;
+
+
+namespace CloudStorage {
+internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBlobEvents
+{
+  
+//Constructors / Destructors...
+#pragma warning disable
+  public CloudFileClient(object owner, object context) : base(owner, context)
+  {
+    if (owner is IClientEvents) eventSink = (IClientEvents)owner;
+    this.ResetState();
+  }
+#pragma warning restore
+
+  private void ResetState()
+  {
+    credentialsChanged = false;
+    authContext = 0;
+    base.E = -1;
+    lastListMode = -1;
+    listWithMetadata = false;
+    maxAppKeyResults = -1;
+    maxPartResults = -1;
+    maxResults = -1;
+    nextPartNumber = 0;
+    rde = true;
+    sendMetadataOnCopy = false;
+    SimpleUploadLimit = -1L;
+    retryingPart = false;
+
+
+    accountInfo.C();
+    apiUrl.n();
+    this.keyPagingToken.n();
+    appKeys.Clear();
+    this.applicationKey.n();
+    this.applicationKeyId.n();
+    authToken.n();
+    this.partUploadAuthToken.n();
+    this.largeFileId.n();
+    partUploadUrl.n();
+    this.buckets.Clear();
+    clientModifiedTime.n();
+    contentType.n();
+    delimiter.n();
+    downloadAuthToken.n();
+    downloadUrl.n();
+    requestBody.q();
+    this.fileListToken.n();
+    files.Clear();
+    this.ifRevision.n();
+    metadata.Clear();
+    partPagingToken.n();
+    parts.Clear();
+    namePrefix.n();
+    extraParams.Clear();
+    responseHeaders.n();
+    fileVersionToken.n();
+  }
+
+//Public Functions and Properties...
+  public AccountInfo2 ParentNode() 
+  {
+    return accountInfo;
+  }
+
+
+  public string NodeText() 
+  {
+    return this.keyPagingToken.M();
+  }
+  public void SetKeyPagingToken(string value) 
+  {
+    this.keyPagingToken.I(value);
+  }
+
+
+  public ObjectList GetAppKeys() 
+  {
+    return appKeys;
+  }
+
+
+  public string GetApplicationKey() 
+  {
+    return this.applicationKey.M();
+  }
+  public void SetApplicationKey(string value) 
+  {
+    // A change is flagged only when an earlier value was present and differs. The next
+    // authorization then re-derives FragmentSize and SimpleUploadLimit from the new account.
+    if (this.applicationKey.T() > 0 && !this.applicationKey.Z(value)) credentialsChanged = true;
+    this.applicationKey.I(value);
+  }
+
+
+  public string GetApplicationKeyId() 
+  {
+    return this.applicationKeyId.M();
+  }
+  public void SetApplicationKeyId(string value) 
+  {
+    if (this.applicationKeyId.T() > 0 && !this.applicationKeyId.Z(value)) credentialsChanged = true;
+    this.applicationKeyId.I(value);
+  }
+
+
+  public ObjectList ElementName() 
+  {
+    return this.buckets;
+  }
+
+
+  public string GetContentType() 
+  {
+    return contentType.M();
+  }
+  public void SetContentType(string value) 
+  {
+    contentType.I(value);
+  }
+
+
+  public string ChildNodes() 
+  {
+    return delimiter.M();
+  }
+  public void WriteNull(string value) 
+  {
+    delimiter.I(value);
+  }
+
+
+  public byte[] GetRequestBody() 
+  {
+    return requestBody.v();
+  }
+  public void SetRequestBody(byte[] value) 
+  {
+    requestBody.C(value);
+  }
+
+
+  public string IsJsonContent() 
+  {
+    return this.fileListToken.M();
+  }
+  public void SetFileListToken(string value) 
+  {
+    this.fileListToken.I(value);
+  }
+
+
+  public ObjectList GetFiles() 
+  {
+    return files;
+  }
+
+
+  public override int GetFragmentSize() 
+  {
+    return base.E;
+  }
+  public override void SetFragmentSize(int value) 
+  {
+    // Minimum and maximum are defined here by Backblaze.
+    if (value < 5242880 || value > int.MaxValue) throw new ServiceException(202, "Valid values for FragmentSize are 5242880 to 2147483647, inclusive.");
+    base.E = value;
+  }
+
+
+  private int GetMaxAppKeyResults() 
+  {
+    return maxAppKeyResults;
+  }
+  private void SetMaxAppKeyResults(int value) 
+  {
+    // -1 (for all results) or 1-10000 are valid.
+    if (!(value == -1 || value >= 1) || value > 10000) throw new ServiceException(202, "Valid values for MaxAppKeyResults are -1 or 1-10000 (inclusive).");
+    maxAppKeyResults = value;
+  }
+
+
+  private int GetMaxPartResults() 
+  {
+    return maxPartResults;
+  }
+  private void SetMaxPartResults(int value) 
+  {
+    // -1 (for all results) or 1-1000 are valid.
+    if (!(value == -1 || value >= 1) || value > 1000) throw new ServiceException(202, "Valid values for MaxPartResults are -1 or 1-1000 (inclusive).");
+    maxPartResults = value;
+  }
+
+
+  private int GetMaxResults() 
+  {
+    return maxResults;
+  }
+  private void SetMaxResults(int value) 
+  {
+    // -1 (for all results) or 1-10000 are valid.
+    if (!(value == -1 || value >= 1) || value > 10000) throw new ServiceException(202, "Valid values for MaxResults are -1 or 1-10000 (inclusive).");
+    maxResults = value;
+  }
+
+
+  public ObjectList GetMetadataEntries() 
+  {
+    return metadata;
+  }
+
+
+  public string GetResponseHeaders() 
+  {
+    return responseHeaders.M();
+  }
+  public void SetResponseHeaders(string value) 
+  {
+    responseHeaders.I(value);
+  }
+
+
+  public string GetPartPagingToken() 
+  {
+    return partPagingToken.M();
+  }
+  public void SetPartPagingToken(string value) 
+  {
+    partPagingToken.I(value);
+  }
+
+
+  public ObjectList GetPartList() 
+  {
+    return parts;
+  }
+
+
+  public string GetNamePrefix() 
+  {
+    return namePrefix.M();
+  }
+  public void SetNamePrefix(string value) 
+  {
+    namePrefix.I(value);
+  }
+
+
+  public ObjectList GetExtraParams() 
+  {
+    return extraParams;
+  }
+
+
+  public string GetRangeText() 
+  {
+    return base.R.M();
+  }
+  public void SetRangeText(string value) 
+  {
+    base.R.I(value);
+  }
+
+
+  /// <summary>
+  /// The state is the large file id and the next part number joined by "&lt;#[|]#&gt;", optionally
+  /// followed by the part upload URL and its token. Example: "abc&lt;#[|]#&gt;3" resumes at part 3,
+  /// while a four-field value also reuses the stored part URL and token. Nothing is returned until
+  /// a large upload has started.
+  /// </summary>
+  public string GetResumableUploadState() 
+  {
+    if (nextPartNumber <= 0 || this.largeFileId.T() == 0) return "";
+    rdf.eG(this.largeFileId);
+    rdf.v("<#[|]#>");
+    rdf.Y(nextPartNumber);
+    // The URL and token are written only as a pair, so the setter sees either 2 or 4 fields.
+    if (partUploadUrl.T()  > 0 && this.partUploadAuthToken.T() > 0)
+    {
+      rdf.v("<#[|]#>");
+      rdf.v(partUploadUrl.M());
+      rdf.v("<#[|]#>");
+      rdf.v(this.partUploadAuthToken.M());
+    }
+    return rdf.M();
+  }
+  public void SetResumableUploadState(string value) 
+  {
+    StringList stateParts = new StringList();
+    J(value, "<#[|]#>", stateParts);
+    // Other resumable upload states are not yet supported; therefore, 2 or 4 elements are
+    // expected here.
+    if (stateParts.x() != 2 && !(stateParts.x() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
+    this.largeFileId.I(stateParts.H(0));
+    nextPartNumber = stateParts.n(1);
+    // A part number of zero or less is rejected, because UploadLargeFile treats a stored
+    // largeFileId as a resume and continues from nextPartNumber.
+    if (!(nextPartNumber > 0)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
+
+    // With 2 fields, any part URL and token already held are kept, and UploadLargeFile fetches a
+    // new pair if either is missing.
+    if (stateParts.x() == 4)
+    {
+      partUploadUrl.I(stateParts.H(2));
+      this.partUploadAuthToken.I(stateParts.H(3));
+    }
+  }
+
+
+  public long GetSimpleUploadLimit() 
+  {
+    return SimpleUploadLimit;
+  }
+  public void SetSimpleUploadLimit(long value) 
+  {
+    // Minimum is defined here by Backblaze.
+    if (value < -1L) throw new ServiceException(202, "Invalid SimpleUploadLimit value.");
+    SimpleUploadLimit = value;
+  }
+
+
+  public string GetFileVersionToken() 
+  {
+    return fileVersionToken.M();
+  }
+  public void SetFileVersionToken(string value) 
+  {
+    fileVersionToken.I(value);
+  }
+
+
+  public override void ResetRequest() 
+  {
+    base.ResetRequest();
+    this.ResetState();
+  }
+
+//Get/Set Property Logic...
+  protected internal override string GetOrSetProperty(ConfigLine property) 
+  {
+    if (property.l("APIURL") && property.p())
+    {
+      return apiUrl.M();
+    }
+    else if (property.l("APIVersion") && property.p())
+    {
+      return "v2";
+    }
+    else if (property.l("ClientModifiedTime") && property.p())
+    {
+      return clientModifiedTime.M();
+    }
+    else if (property.l("ClientModifiedTime") && !property.p())
+    {
+      clientModifiedTime.I(property.e());
+    }
+    else if (property.l("DownloadAuthToken") && property.p())
+    {
+      return downloadAuthToken.M();
+    }
+    else if (property.l("DownloadAuthToken") && !property.p())
+    {
+      downloadAuthToken.I(property.e());
+    }
+    else if (property.l("DownloadURL") && property.p())
+    {
+      return downloadUrl.M();
+    }
+    else if (property.l("DownloadURL") && !property.p())
+    {
+      downloadUrl.I(property.e());
+    }
+    else if (property.l("FragmentSize") && property.p())
+    {
+      return GetFragmentSize().ToString() ?? "";
+    }
+    else if (property.l("FragmentSize") && !property.p())
+    {
+      SetFragmentSize(property.W());
+    }
+    else if (property.l("IfRevision") && property.p())
+    {
+      return this.ifRevision.M();
+    }
+    else if (property.l("IfRevision") && !property.p())
+    {
+      this.ifRevision.I(property.e());
+    }
+    else if (property.l("ListWithMetadata") && property.p())
+    {
+      return listWithMetadata ? "True" : "False";
+    }
+    else if (property.l("ListWithMetadata") && !property.p())
+    {
+      listWithMetadata = property.g();
+    }
+    else if (property.l("MaxAppKeyResults") && property.p())
+    {
+      return this.GetMaxAppKeyResults().ToString() ?? "";
+    }
+    else if (property.l("MaxAppKeyResults") && !property.p())
+    {
+      SetMaxAppKeyResults(property.W());
+    }
+    else if (property.l("MaxPartResults") && property.p())
+    {
+      return GetMaxPartResults().ToString() ?? "";
+    }
+    else if (property.l("MaxPartResults") && !property.p())
+    {
+      this.SetMaxPartResults(property.W());
+    }
+    else if (property.l("MaxResults") && property.p())
+    {
+      return GetMaxResults().ToString() ?? "";
+    }
+    else if (property.l("MaxResults") && !property.p())
+    {
+      this.SetMaxResults(property.W());
+    }
+    else if (property.l("ResumableUploadState") && property.p())
+    {
+      return this.GetResumableUploadState();
+    }
+    else if (property.l("ResumableUploadState") && !property.p())
+    {
+      SetResumableUploadState(property.e());
+    }
+    else if (property.l("SendMetadataOnCopy") && property.p())
+    {
+      return sendMetadataOnCopy ? "True" : "False";
+    }
+    else if (property.l("SendMetadataOnCopy") && !property.p())
+    {
+      sendMetadataOnCopy = property.g();
+    }
+    else if (property.l("SimpleUploadLimit") && property.p())
+    {
+      return GetSimpleUploadLimit().ToString() ?? "";
+    }
+    else if (property.l("SimpleUploadLimit") && !property.p())
+    {
+      this.SetSimpleUploadLimit(property.a());
+    }
+    else
+    {
+      return base.GetOrSetProperty(property);
+    }
+    return "";
+  }
+
+//Public Methods...
+  public void CancelLargeFile(string multipartFileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_cancel_large_file", url);
+    Jm("fileId", multipartFileId);
+    a(url.M(), 1, "");
+  }
+
+
+  public void AddFileInfo(string name, string value) 
+  {
+    JB(name, "Name must be specified when calling this method.");
+
+    FileInfoEntry entry = new FileInfoEntry();
+    entry.J(name);
+    entry.p(value);
+    metadata.Add(entry);
+  }
+
+
+  public void AddExtraParam(string name, string value) 
+  {
+    this.Aj(extraParams, name, value, false);
+  }
+
+
+  public void Authorize2() 
+  {
+    JB(this.applicationKeyId.M(), "The ApplicationKeyId property must be set before calling this method.");
+    JB(this.applicationKey.M(), "The ApplicationKey property must be set before calling this method.");
+
+    QM(0);
+    base.QQ(this.applicationKeyId.M());
+    base.Qd(this.applicationKey.M());
+    // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
+    // key id and key set just before are used instead.
+    authContext = -1;
+    a("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
+    ParseAuthorizeResponse();
+  }
+
+
+  public void FinishLargeFile(string multipartFileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+
+    // N marks a multi-request operation. While it is set, SendRequestBody does not perform its
+    // per-request step, and the finally block clears N and resets once the whole sequence ends.
+    try
+    {
+      base.N = true;
+      this.mR();
+
+      ObjectList partList = new ObjectList();
+      rdf.n();
+      // All parts are collected in pages of 1000, the maximum for a page, because
+      // b2_finish_large_file needs every part's SHA1 in a single call. rdf starts empty and
+      // carries the next part number between pages.
+      do 
+      {
+        ListPartsPage(multipartFileId, 1000, false, partList, rdf);
+      } while (rdf.T() > 0);
+
+      TextBuffer url = new TextBuffer();
+      BuildApiUrl("b2_finish_large_file", url);
+      ResetHeaderWriter();
+      HeaderWriter.jf();
+      this.WriteRaw("fileId", multipartFileId);
+      HeaderWriter.K("partSha1Array");
+      HeaderWriter.jM();
+      PartInfo part = null;
+      // The SHA1 values are written in the order the parts were listed.
+      for (int i = 0; i < partList.Count; i++) 
+      {
+        part = (PartInfo)partList[i];
+        HeaderWriter.b(part.x(), 2);
+      }
+      HeaderWriter.jV();
+      HeaderWriter.jR();
+      a(url.M(), 2, HeaderWriter.I());
+    }
+    finally
+    {
+      base.N = false;
+      ResetRequestState();
+    }
+  }
+
+
+  public string CopyFile(string srcFileId, string destBucketId, string destFileName) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.Z(destFileName, "DestFileName must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_copy_file", url);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("sourceFileId", srcFileId);
+    WriteStringField("destinationBucketId", destBucketId, 2);
+    this.WriteRaw("fileName", destFileName);
+    WriteStringField("range", base.R.M(), 2);
+
+    // REPLACE is sent only when copying metadata is enabled and there is something to send: a
+    // content type, a modified time, or at least one entry. Otherwise the source's metadata is
+    // copied.
+    if (sendMetadataOnCopy && (!(contentType.T() <= 0 && clientModifiedTime.T() <= 0) || metadata.Count > 0)) 
+    {
+      this.WriteRaw("metadataDirective", "REPLACE");
+      // "b2/x-auto" asks the service to choose the content type when none is set.
+      this.WriteRaw("contentType", contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+      this.WriteFileInfo("fileInfo", false);
+    }
+    else 
+    {
+      this.WriteRaw("metadataDirective", "COPY");
+    }
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+
+    this.SetPath("/json/fileId");
+    return base.NodeText();
+  }
+
+
+  public void CopyPart(string srcFileId, string multipartFileId, int partNumber) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_copy_part", url);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("sourceFileId", srcFileId);
+    this.WriteRaw("largeFileId", multipartFileId);
+    WriteInt("partNumber", partNumber);
+    WriteStringField("range", base.R.M(), 2);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+  }
+
+
+  public string CreateKey(string keyName, string capabilities, string allowedBucketId, string allowedPrefix, long validityDuration) 
+  {
+    this.EnsureAuthorized();
+
+    JB(keyName, "KeyName must be specified when calling this method.");
+    JB(capabilities, "Capabilities cannot be empty.");
+    // A prefix restriction needs a bucket restriction, so a prefix without a bucket id is rejected
+    // before any request is made.
+    if (((StringUtil)this).I(allowedBucketId) == 0 && ((StringUtil)this).I(allowedPrefix) > 0) throw new ServiceException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
+    TextBuffer url = new TextBuffer();
+    StringList capabilityList = new StringList();
+    BuildApiUrl("b2_create_key", url);
+    J(capabilities, ",", capabilityList);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("accountId", accountInfo.p());
+    this.WriteArray("capabilities", capabilityList, 2);
+    this.WriteRaw("keyName", keyName);
+    // A duration of zero or less omits the field, which creates a key with no expiry.
+    if (validityDuration > 0L) 
+    {
+      WriteLong("validDurationInSeconds", validityDuration); // Must not be specified if value is 0.
+    }
+    WriteStringField("bucketId", allowedBucketId, 2);
+    WriteStringField("namePrefix", allowedPrefix, 2);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+
+    this.SetPath("/json/applicationKeyId");
+    rdf.I(base.NodeText());
+    // The new key id and the secret key are returned together as "id\nkey". Callers split the
+    // result on the newline.
+    rdf.K('\n');
+    this.SetPath("/json/applicationKey");
+    rdf.v(base.NodeText());
+    return rdf.M();
+  }
+
+
+  public string CreateBucket(string bucketName, string bucketType) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
+    // An empty bucket type defaults to a private bucket.
+    if (((StringUtil)this).I(bucketType) == 0) bucketType = "allPrivate";
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_create_bucket", url);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("accountId", accountInfo.p());
+    this.WriteRaw("bucketName", bucketName);
+    this.WriteRaw("bucketType", bucketType);
+    this.WriteFileInfo("bucketInfo", false);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+
+    this.SetPath("/json/bucketId");
+    return base.NodeText();
+  }
+
+
+  public void DeleteKey(string keyId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(keyId, "KeyId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_delete_key", url);
+    Jm("applicationKeyId", keyId);
+    a(url.M(), 1, "");
+  }
+
+
+  public void DeleteBucket(string bucketId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_delete_bucket", url);
+    Jm("accountId", accountInfo.p());
+    Jm("bucketId", bucketId);
+    a(url.M(), 1, "");
+  }
+
+
+  public void DeleteFileVersion(string bucketId, string fileName) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.Z(fileName, "FileName must be specified when calling this method.", true);
+
+    try
+    {
+      base.N = true;
+      this.mR();
+
+      StringList fileIds = new StringList();
+      TextBuffer url = new TextBuffer();
+      this.FindFileVersionIds(bucketId, fileName, fileIds);
+      BuildApiUrl("b2_delete_file_version", url);
+      // The version ids are deleted in reverse of the order they were found. An empty id list
+      // sends no delete request.
+      for (int i = fileIds.x() - 1; !(i < 0); i--) 
+      {
+        Jm("fileName", fileName);
+        Jm("fileId", fileIds.H(i));
+        a(url.M(), 1, "");
+      }
+    }
+    finally
+    {
+      base.N = false;
+      ResetRequestState();
+    }
+  }
+
+
+  public void DeleteFileById(string fileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(fileId, "FileId must be specified when calling this method.", true);
+
+    try
+    {
+      base.N = true;
+      this.mR();
+
+      FileInfo info = new FileInfo();
+      TextBuffer url = new TextBuffer();
+      GetFileInfo(fileId, info);
+      BuildApiUrl("b2_delete_file_version", url);
+      // b2_delete_file_version needs the file name as well as the id, so the name is looked up
+      // from the id first.
+      Jm("fileName", info.T());
+      Jm("fileId", fileId);
+      a(url.M(), 1, "");
+    }
+    finally
+    {
+      base.N = false;
+      ResetRequestState();
+    }
+  }
+
+
+  public void DownloadFileByName(string bucketName, string fileName) 
+  {
+    if (authToken.T() == 0) 
+    {
+      // Without a main token, a download can use a caller-supplied download token and URL. A token
+      // without a URL is rejected. A URL without a token signs in, which requires the key id or
+      // key to be set. With neither set, the client signs in for both.
+      if (downloadAuthToken.T() > 0 && downloadUrl.T() == 0) throw new ServiceException(202, "The DownloadURL config must be set if the DownloadAuthToken config is set.");
+      if (downloadAuthToken.T() == 0 && downloadUrl.T() > 0)
+      {
+        if (this.applicationKeyId.T() == 0 && this.applicationKey.T() == 0) throw new ServiceException(202, "The DownloadAuthToken config must be set if the DownloadURL config is set.");
+        this.Authorize2();
+      }
+      if (downloadAuthToken.T() == 0 && downloadUrl.T() == 0)
+      {
+        this.Authorize2();
+      }
+    }
+    else if (downloadUrl.T() == 0) throw new ServiceException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
+
+    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
+    this.Z(fileName, "FileName must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    url.I(downloadUrl.M());
+    url.v("/file/");
+    url.eK(bucketName);
+    url.K('/');
+    url.eK(fileName);
+    // 1 marks the download token as the one in use, so a rejected token is reported as 701 and the
+    // main token is kept.
+    if (downloadAuthToken.T() > 0) authContext = 1;
+    // The download token takes precedence over the main auth token.
+    DownloadFile(url.M(), downloadAuthToken.T() > 0 ? downloadAuthToken.M() : authToken.M());
+  }
+
+
+  public void DownloadFileById(string fileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(fileId, "FileId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_download_file_by_id", url);
+    Jm("fileId", fileId);
+    DownloadFile(url.M(), authToken.M());
+  }
+
+
+  public void ListBucketById(string bucketId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_list_buckets", url);
+    Jm("accountId", accountInfo.p());
+    Jm("bucketId", bucketId);
+    a(url.M(), 1, "");
+
+    this.SetPath("/json/buckets");
+    // An id that matches no bucket returns an empty list, which is turned into a not_found error
+    // here.
+    if (base.ChildCount() == 0) throw new ServiceException(600, "Server Error [not_found]: Bucket not found.");
+
+    // Only this call stores bucket metadata into the metadata list, so that list is cleared first.
+    metadata.Clear();
+    this.buckets.Clear();
+    this.ParseBucketList(true, true);
+  }
+
+
+  public string GetDownloadAuthorization(string allowedBucketId, string allowedPrefix, int validityDuration) 
+  {
+    this.EnsureAuthorized();
+
+    JB(allowedBucketId, "AllowedBucketId must be specified when calling this method.");
+    JB(allowedPrefix, "AllowedPrefix must be specified when calling this method.");
+    // The upper bound 604800 is seven days in seconds (7 × 86400).
+    if (validityDuration < 1 || validityDuration > 604800) throw new ServiceException(202, "ValidityDuration must be a value in the range 1 to 604800, inclusive");
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_get_download_authorization", url);
+    Jm("bucketId", allowedBucketId);
+    Jm("fileNamePrefix", allowedPrefix);
+    JJ("validDurationInSeconds", validityDuration); // Must not be 0.
+    a(url.M(), 1, "");
+
+    this.SetPath("/json/authorizationToken");
+    return base.NodeText();
+  }
+
+
+  public void RefreshFileInfo(string fileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(fileId, "FileId must be specified when calling this method.", true);
+
+    FileInfo info = new FileInfo();
+    GetFileInfo(fileId, info);
+
+    files.Clear();
+    files.Add(info);
+    metadata.Clear();
+    FireFileList(info.W(), info.T(), info.v(), info.I(), info.H(), info.S(), info.C(), info.q(), info.b());
+    ReadMetadata("/json/fileInfo", info.v(), info.W(), metadata);
+  }
+
+
+  public string HideFile(string bucketId, string fileName) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.Z(fileName, "FileName must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_hide_file", url);
+    Jm("bucketId", bucketId);
+    Jm("fileName", fileName);
+    a(url.M(), 1, "");
+
+    this.SetPath("/json/fileId");
+    return base.NodeText();
+  }
+
+
+  public void ListKeys() 
+  {
+    this.EnsureAuthorized();
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_list_keys", url);
+    Jm("accountId", accountInfo.p());
+    U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
+    JV("startApplicationKeyId", this.keyPagingToken.M());
+    a(url.M(), 1, "");
+
+    // The key list accumulates across pages only when base.m is set and a paging token was used.
+    // Otherwise each call replaces the list.
+    if (!base.m || this.keyPagingToken.T() == 0)
+    {
+      appKeys.Clear();
+    }
+    this.ParseKeyList();
+    // The next page token is cleared when the response has no next key id, which marks the last
+    // page.
+    if (!TryReadValue("/json/nextApplicationKeyId", true, this.keyPagingToken))
+    {
+      this.keyPagingToken.n();
+    }
+  }
+
+
+  public void ListBuckets() 
+  {
+    this.EnsureAuthorized();
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_list_buckets", url);
+    Jm("accountId", accountInfo.p());
+    JV("bucketId", accountInfo.U());
+    a(url.M(), 1, "");
+
+    this.buckets.Clear();
+    this.ParseBucketList(listWithMetadata, false);
+  }
+
+
+  public void ListFileNames(string bucketId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    this.ListFiles(0, bucketId);
+  }
+
+
+  public void ListFileVersions(string bucketId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    this.ListFiles(2, bucketId);
+  }
+
+
+  public void ListUnfinishedLargeFiles(string bucketId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    this.ListFiles(1, bucketId);
+  }
+
+
+  public void ListParts(string multipartFileId) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+
+    ListPartsPage(multipartFileId, maxPartResults, true, parts, partPagingToken);
+  }
+
+
+  public void SendApiRequest(string httpMethod, string operation, string body) 
+  {
+    int method = base.Y(httpMethod, 1);
+    // Only methods 1, 2 and 3 are accepted, matching the GET, POST and HEAD uses elsewhere in this
+    // class.
+    if (method != 1 && method != 3 && method != 2) throw new ServiceException(202, "HttpMethod must be GET, HEAD, or POST.");
+    JB(operation, "Operation must be specified when calling this method.");
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl(operation, url);
+    H(false, -1L, false);
+    this.AL(url.M(), method, body, false);
+    this.W(requestBody, false);
+
+    if (base.IsJsonContent())
+    {
+      TextBuffer response = new TextBuffer();
+      eb(response);
+      PV(response);
+    }
+  }
+
+
+  public string AppendPath(string bucketId, string fileName) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.Z(fileName, "FileName must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_start_large_file", url);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("bucketId", bucketId);
+    this.WriteRaw("fileName", fileName);
+    this.WriteRaw("contentType", contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+    this.WriteFileInfo("fileInfo", false);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+
+    this.SetPath("/json/fileId");
+    return base.NodeText();
+  }
+
+
+  public void UpdateBucket(string bucketId, string bucketType, bool updateInfo) 
+  {
+    // Nothing is sent when there is neither a new type nor new info. This check runs before
+    // authorization, so it never triggers a sign-in.
+    if (((StringUtil)this).I(bucketType) == 0 && !updateInfo) return;
+
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_update_bucket", url);
+    ResetHeaderWriter();
+    HeaderWriter.jf();
+    this.WriteRaw("accountId", accountInfo.p());
+    this.WriteRaw("bucketId", bucketId);
+    WriteStringField("bucketType", bucketType, 2);
+    if (updateInfo) 
+    {
+      this.WriteFileInfo("bucketInfo", true);
+    }
+    // When IfRevision is set, the update succeeds only if the bucket is still at that revision.
+    if (this.ifRevision.T() > 0) 
+    {
+      WriteLong("ifRevisionIs", this.ifRevision.D());
+    }
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+  }
+
+
+  public string UploadFile(string bucketId, string fileName) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.Z(fileName, "FileName must be specified when calling this method.", true);
+
+    // -1 disables the size check, so every upload goes through the simple path.
+    if (!(SimpleUploadLimit == -1L))
+    {
+      this.my();
+
+      long size = eI(requestBody);
+      if (size > SimpleUploadLimit) 
+      {
+        // The large-file path ends with its own FinishLargeFile call and returns the final file
+        // id.
+        return UploadLargeFile(bucketId, fileName, size);
+      }
+    }
+
+    try
+    {
+      base.N = true;
+      this.mR();
+
+      // We are now committed to doing simple file upload.
+      TextBuffer uploadUrl = new TextBuffer();
+      TextBuffer uploadAuthToken = new TextBuffer();
+      TextBuffer encodedValue = new TextBuffer();
+      GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
+      encodedValue.eK(fileName);
+      this.q("X-Bz-File-Name", encodedValue.M());
+      base.er(contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+
+      // Set source last modified time from client modified time.
+      JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.M());
+
+      FileInfoEntry entry = null;
+      for (int i = 0; i < metadata.Count; i++) 
+      {
+        entry = (FileInfoEntry)metadata[i];
+
+        rdf.I("X-Bz-Info-");
+        rdf.v(entry.g());
+        encodedValue.n();
+        // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
+        // is.
+        encodedValue.eK(entry.v());
+        this.q(rdf.M(), encodedValue.M());
+      }
+
+      // This is 2 so that a rejected upload token is reported as 702 instead of clearing the main
+      // auth token.
+      authContext = 2;
+      UploadSimple(uploadUrl.M(), uploadAuthToken.M(), true);
+    }
+    finally
+    {
+      base.N = false;
+      ResetRequestState();
+    }
+    this.SetPath("/json/fileId");
+    return base.NodeText();
+  }
+
+
+  public void UploadPart(string multipartFileId, int partNumber) 
+  {
+    this.EnsureAuthorized();
+
+    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+
+    try
+    {
+      base.N = true;
+      this.mR();
+
+      TextBuffer uploadUrl = new TextBuffer();
+      TextBuffer uploadAuthToken = new TextBuffer();
+      GetUploadUrl(multipartFileId, true, uploadUrl, uploadAuthToken);
+      base.S("X-Bz-Part-Number", partNumber);
+      authContext = 2;
+      UploadSimple(uploadUrl.M(), uploadAuthToken.M(), false);
+    }
+    finally
+    {
+      base.N = false;
+      ResetRequestState();
+    }
+  }
+
+
+  private void WriteFileInfo(string fieldName, bool always) 
+  {
+    // Updating timestamps for local files is only accomplished via file info.
+    bool includeModifiedTime = ((StringUtil)this).v("fileInfo", fieldName) == 0 && clientModifiedTime.T() > 0;
+
+    // A fileInfo or bucketInfo field with nothing in it is left out of the request entirely.
+    if (!always && metadata.Count == 0 && !includeModifiedTime) return;
+    HeaderWriter.K(fieldName);
+    HeaderWriter.jf();
+    if (includeModifiedTime)
+    {
+      this.WriteRaw("src_last_modified_millis", clientModifiedTime.M());
+    }
+
+    FileInfoEntry entry = null;
+    for (int i = 0; i < metadata.Count; i++) 
+    {
+      entry = (FileInfoEntry)metadata[i];
+      this.WriteRaw(entry.g(), entry.v());
+    }
+    HeaderWriter.jR();
+  }
+
+//Private Methods...
+  private void EnsureAuthorized() 
+  {
+    if (authToken.T() == 0) this.Authorize2();
+  }
+
+
+  private void BuildApiUrl(string operation, TextBuffer url) 
+  {
+    url.I(apiUrl.M());
+    url.v("/b2api/");
+    // The API version here must match the "v2" used in the authorize URL and returned for
+    // APIVersion.
+    url.v("v2"); // b2_api_version
+    url.K('/');
+    url.v(operation); // backblaze_operation
+  }
+
+
+  private void DownloadFile(string url, string token) 
+  {
+    eG(rdf);
+    JY("Range", rdf.M());
+    try
+    {
+      eJ(true);
+      eu(true);
+      base.Nj(token);
+      this.AL(url, 1, "", false);
+    }
+    finally
+    { 
+      this.mA();
+    }
+    this.W(requestBody, true);
+  }
+
+
+  protected internal bool CanAccessFile(string bucketName, string fileName) 
+  {
+    TextBuffer url = new TextBuffer();
+    url.I(downloadUrl.M());
+    url.v("/file/");
+    url.eK(bucketName);
+    url.K('/');
+    url.eK(fileName);
+    try 
+    {
+      a(url.M(), 3, "");
+      // The HEAD request succeeding means the file can be accessed. Any service error, whatever
+      // its cause, is reported as false.
+      return true;
+    }
+    catch (ServiceException) {}
+    return false;
+  }
+
+
+  private void ComputeSha1(string sourcePath, ByteBuffer data, TextBuffer result) 
+  {
+    P("sha1", sourcePath, data, requestBody, false, false, result);
+  }
+
+
+  private void GetFileInfo(string fileId, FileInfo info) 
+  {
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_get_file_info", url);
+    Jm("fileId", fileId);
+    a(url.M(), 1, "");
+    this.ParseFileEntry("/json", info);
+  }
+
+
+  private void ListFiles(int mode, string bucketId) 
+  {
+    TextBuffer url = new TextBuffer();
+    // A list call continues from a stored token only if it is the same kind of list as the
+    // previous call. Mode 2 uses fileVersionToken; modes 0 and 1 use fileListToken. Switching mode
+    // starts from the beginning.
+    bool continuing = lastListMode == mode && (!(mode != 2 || fileVersionToken.T() <= 0) || this.fileListToken.T() > 0);
+
+    // The account's allowed prefix is used as the default name prefix, but only when the caller
+    // has not set one.
+    if (((StringUtil)this).I(accountInfo.x()) > 0 && namePrefix.T() == 0) 
+    {
+      namePrefix.I(accountInfo.x());
+    }
+
+    Jm("bucketId", bucketId);
+    // b2_list_unfinished_large_files names this parameter "namePrefix", while the other two list
+    // calls use "prefix".
+    JV(mode == 1 ? "namePrefix" : "prefix", namePrefix.M());
+    switch (mode) 
+    {
+      case 0:
+      {
+        BuildApiUrl("b2_list_file_names", url);
+        JV("delimiter", delimiter.M());
+        U(!(maxResults == -1), "maxFileCount", maxResults);
+        if (continuing)
+        {
+          Jm("startFileName", this.fileListToken.M());
+        }
+        break;
+      }
+      case 1:
+      {
+        BuildApiUrl("b2_list_unfinished_large_files", url);
+        if (continuing)
+        {
+          Jm("startFileId", this.fileListToken.M());
+        }     
+        break;
+      }
+      case 2:
+      {
+        BuildApiUrl("b2_list_file_versions", url);
+        JV("delimiter", delimiter.M());
+        U(!(maxResults == -1), "maxFileCount", maxResults);
+        if (continuing)
+        {
+          StringList tokenParts = new StringList();
+
+          // fileVersionToken holds the next file name, optionally joined by "<#[|]#>" to the next
+          // file id, as built after the previous page. startFileId is added only when both parts
+          // are present.
+          J(fileVersionToken.M(), "<#[|]#>", tokenParts);
+          Jm("startFileName", tokenParts.H(0));
+          e(tokenParts.x() == 2, "startFileId", tokenParts.H(1));
+        }
+        break;
+      }
+    }
+    a(url.M(), 1, "");
+
+    // Discard any pre-existing file list unless iterating with an existing subclass
+    // ListFiles instance.
+    if (!(base.m && lastListMode == mode) || !continuing)
+    {
+      files.Clear();
+    }
+    this.ParseFileList();
+
+    switch (mode) 
+    {
+      case 0:
+      {
+        if (!TryReadValue("/json/nextFileName", true, this.fileListToken)) 
+        {
+          this.fileListToken.n();
+        }
+        break;
+      }
+      case 1:
+      {
+        if (!TryReadValue("/json/nextFileId", true, this.fileListToken)) 
+        {
+          this.fileListToken.n();
+        }
+        break;
+      }
+      case 2:
+      {
+        if (TryReadValue("/json/nextFileName", true, fileVersionToken))
+        {
+          // The id is appended only when the server also returned a non-null nextFileId, so the
+          // token may hold a name alone.
+          if (base.PathExists("/json/nextFileId") && !IsNull()) 
+          {
+            fileVersionToken.v("<#[|]#>");
+            fileVersionToken.v(base.NodeText());
+          }
+        }
+        else
+        {
+          fileVersionToken.n();
+        }
+        break;
+      }
+    }
+
+    // This is recorded after the page is parsed. The next call uses it to decide whether its token
+    // still applies.
+    lastListMode = mode;
+  }
+
+
+  private void FindFileVersionIds(string bucketId, string fileName, StringList fileIds) 
+  {
+    // Use page count 10000 (the maximum) to make the function performant for buckets with many
+    // unfinished large files. This means that, due to the use of starting name and ID, if there
+    // are more than 10000 paged results that share the same name but have different IDs, this
+    // function will not find all of the matching file IDs.
+    TextBuffer url = new TextBuffer();
+    TextBuffer startFileName = new TextBuffer();
+    TextBuffer startFileId = new TextBuffer();
+    BuildApiUrl("b2_list_file_versions", url);
+    do
+    {
+      Jm("bucketId", bucketId);
+      JJ("maxFileCount", 10000);
+      Jm("prefix", fileName);
+      JV("startFileName", startFileName.M());
+      JV("startFileId", startFileId.M());
+      a(url.M(), 1, "");
+
+      this.SetPath("/json/files");
+      int count = base.ChildCount();
+      for (int i = 1; !(i > count); i++) 
+      {
+        AppendIndexed("/json/files", i, "/fileName");
+        // A listing by prefix also returns longer names that start with fileName, so only exact
+        // name matches are kept.
+        if (((StringUtil)this).v(fileName, base.NodeText()) != 0) continue;
+        AppendIndexed("/json/files", i, "/fileId");
+        fileIds.q(base.NodeText());
+      }
+
+      // If there were more results to be had for this name prefix, begin again with
+      // the *next* file name (CRITICAL).
+      if (!TryReadValue("/json/nextFileName", true, startFileName)) 
+      {
+        startFileName.n();
+      }
+      if (!TryReadValue("/json/nextFileId", true, startFileId)) 
+      {
+        startFileId.n();
+      }
+    }
+    while (startFileName.T() > 0 || startFileId.T() > 0);
+  }
+
+
+  private void ListPartsPage(string fileId, int maxCount, bool fireEvents, ObjectList partList, TextBuffer startPart) 
+  {
+    TextBuffer url = new TextBuffer();
+    BuildApiUrl("b2_list_parts", url);
+    Jm("fileId", fileId);
+    U(!(startPart.T() == 0), "startPartNumber", startPart.e());
+    // The sentinel -1 leaves maxPartCount to the server's default.
+    U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
+    a(url.M(), 1, "");
+
+    // Discard any pre-existing part list unless iterating with an existing subclass
+    // ListParts instance.
+    if (!(!fireEvents || base.m) || startPart.T() == 0)
+    {
+      partList.Clear();
+    }
+    this.ParsePartList(fireEvents, partList);
+
+    if (!TryReadValue("/json/nextPartNumber", true, startPart)) 
+    {
+      startPart.n();
+    }
+  }
+
+
+  private void ParseAuthorizeResponse() 
+  {
+    // Both API and download URLs are required. Without them, later calls could not build any
+    // request URL.
+    if (!TryGetValue("/json/apiUrl", apiUrl) || !TryGetValue("/json/downloadUrl", downloadUrl)) throw new ServiceException(600, "The server's response did not include the required information.");
+
+    if (base.PathExists("/json/accountId")) 
+    {
+      accountInfo.PO(base.NodeText());
+    }
+    if (base.PathExists("/json/allowed/bucketId") && !IsNull()) 
+    {
+      accountInfo.Ps(base.NodeText());
+    }
+    if (base.PathExists("/json/allowed/bucketName") && !IsNull()) 
+    {
+      accountInfo.Pw(base.NodeText());
+    }
+    if (base.PathExists("/json/allowed/namePrefix") && !IsNull()) 
+    {
+      accountInfo.PN(base.NodeText());
+    }
+    if (base.PathExists("/json/authorizationToken")) 
+    {
+      accountInfo.PP(base.NodeText());
+      authToken.I(base.NodeText());
+    }
+    if (base.PathExists("/json/allowed/capabilities")) 
+    {
+      StringList capabilityList = new StringList();
+      WriteChildValues(capabilityList);
+      this.T(capabilityList, ",", rdf);
+      accountInfo.PB(rdf.M());
+    }
+    if (base.PathExists("/json/absoluteMinimumPartSize")) 
+    {
+      accountInfo.PL(ReadLong());
+    }
+    if (base.PathExists("/json/recommendedPartSize")) 
+    {
+      long partSize = ReadLong();
+      accountInfo.Pj(partSize);
+
+      // Part sizing is taken from the server only on the first authorization, or after the key or
+      // key id was replaced. Otherwise a FragmentSize set by the caller would be overwritten on
+      // every sign-in.
+      if (base.E == -1 || credentialsChanged) 
+      {
+        // The recommended size is a long but the fragment size is an int, so it is clamped to
+        // int.MaxValue.
+        base.E = partSize > 2147483647L ? int.MaxValue : (int)partSize;
+        // Uploads larger than two recommended parts go through the large-file path. Example: a
+        // recommended size of 100000000 gives a limit of 200000000 bytes.
+        SimpleUploadLimit = 2L * partSize;
+        // This is cleared so that later sign-ins with the same credentials keep the caller's
+        // sizing.
+        credentialsChanged = false;
+      }
+    }
+  }
+
+
+  private void ParseKeyList() 
+  {
+    StringList capabilityList = new StringList();
+    this.SetPath("/json/keys");
+    TextBuffer keyPath = new TextBuffer();
+    for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
+    {
+      this.AppendIndex("/json/keys", i);
+      keyPath.I(base.NodePath());
+
+      KeyInfo key = new KeyInfo();
+      if (this.PathExistsWithSuffix(keyPath.M(), "/bucketId")) 
+      {
+        key.n(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(keyPath.M(), "/namePrefix")) 
+      {
+        key.D(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(keyPath.M(), "/capabilities")) 
+      {
+        WriteChildValues(capabilityList);
+        this.T(capabilityList, ",", rdf);
+        key.r(rdf.M());
+      }
+      if (this.PathExistsWithSuffix(keyPath.M(), "/expirationTimestamp")) 
+      {
+        key.K(ReadLong());
+      }
+      if (this.PathExistsWithSuffix(keyPath.M(), "/applicationKeyId")) 
+      {
+        key.e(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(keyPath.M(), "/keyName")) 
+      {
+        key.W(base.NodeText());
+      }
+      appKeys.Add(key);
+      FireAppKeyList(key.v(), key.I(), key.l(), key.b(), key.T(), key.r());
+    }
+  }
+
+
+  private void ParseBucketList(bool withMetadata, bool storeMetadata) 
+  {
+    this.SetPath("/json/buckets");
+    TextBuffer bucketPath = new TextBuffer();
+    for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
+    {
+      this.AppendIndex("/json/buckets", i);
+      bucketPath.I(base.NodePath());
+
+      BucketInfo bucket = new BucketInfo();
+      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketId")) 
+      {
+        bucket.l(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketType")) 
+      {
+        bucket.C(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketName")) 
+      {
+        bucket.q(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(bucketPath.M(), "/revision")) 
+      {
+        bucket.F(ReadLong());
+      }
+      this.buckets.Add(bucket);
+      FireBucketList(bucket.e(), bucket.a(), bucket.M(), bucket.l());
+
+      if (withMetadata && this.PathExistsWithSuffix(bucketPath.M(), "/bucketInfo") && base.ChildCount() > 0)
+      {
+        // bucketPath is reused for the bucketInfo node. The next iteration sets it again from the
+        // bucket's own path.
+        bucketPath.I(base.NodePath());
+        ReadMetadata(bucketPath.M(), bucket.e(), "", storeMetadata ? metadata : null);
+      }
+    }
+  }
+
+
+  private void ParseFileList() 
+  {
+    this.SetPath("/json/files");
+    TextBuffer filePath = new TextBuffer();
+    for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
+    {
+      this.AppendIndex("/json/files", i);
+      filePath.I(base.NodePath());
+
+      FileInfo file = new FileInfo();
+      this.ParseFileEntry(filePath.M(), file);
+      files.Add(file);
+      FireFileList(file.W(), file.T(), file.v(), file.I(), file.H(), file.S(), file.C(), file.q(), file.b());
+
+      if (listWithMetadata && this.PathExistsWithSuffix(filePath.M(), "/fileInfo") && base.ChildCount() > 0)
+      {
+        filePath.I(base.NodePath());
+        ReadMetadata(filePath.M(), file.v(), file.W(), null);
+      }
+    }
+  }
+
+
+  private void ParseFileEntry(string path, FileInfo file) 
+  {
+    if (this.PathExistsWithSuffix(path, "/bucketId")) 
+    {
+      file.C(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/contentType") && !IsNull()) 
+    {
+      file.p(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/uploadTimestamp")) 
+    {
+      file.U(ReadLong());
+    }
+    if (this.PathExistsWithSuffix(path, "/fileId") && !IsNull()) 
+    {
+      file.b(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/action")) 
+    {
+      file.x(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/contentMd5") && !IsNull()) 
+    {
+      file.W(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/fileInfo/src_last_modified_millis") && !IsNull()) 
+    {
+      file.l(ReadLong());
+    }
+    if (this.PathExistsWithSuffix(path, "/fileName")) 
+    {
+      file.M(base.NodeText());
+    }
+    // The literal "none" is treated the same as a missing SHA1 and is not stored.
+    if (this.PathExistsWithSuffix(path, "/contentSha1") && !IsNull() && r("none", base.NodeText()) != 0) 
+    {
+      file.Y(base.NodeText());
+    }
+    if (this.PathExistsWithSuffix(path, "/contentLength")) 
+    {
+      file.S(ReadLong());
+    }
+  }
+
+
+  private void ReadMetadata(string path, string bucketId, string fileName, ObjectList target) 
+  {
+    // Events fire only when a bucket id is given. ParseFileList passes a file field there instead,
+    // and a null target stores nothing.
+    bool fireEvents = ((StringUtil)this).I(bucketId) > 0;
+    this.SetPath(path);
+    for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
+    {
+      this.AppendIndex(path, i);
+
+      if (target != null)
+      {
+        FileInfoEntry entry = new FileInfoEntry();
+        entry.J(base.ElementName());
+        entry.p(base.NodeText());
+        target.Add(entry);
+      }
+
+      if (fireEvents)
+      {
+        FireMetadataList(bucketId, fileName, base.ElementName(), base.NodeText());
+      }
+    }
+  }
+
+
+  private void ParsePartList(bool fireEvents, ObjectList partList) 
+  {
+    this.SetPath("/json/parts");
+    TextBuffer partPath = new TextBuffer();
+    for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
+    {
+      this.AppendIndex("/json/parts", i);
+      partPath.I(base.NodePath());
+
+      PartInfo part = new PartInfo();
+      if (this.PathExistsWithSuffix(partPath.M(), "/uploadTimestamp")) 
+      {
+        part.g(ReadLong());
+      }
+      if (this.PathExistsWithSuffix(partPath.M(), "/contentMd5") && !IsNull()) 
+      {
+        part.v(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(partPath.M(), "/partNumber")) 
+      {
+        part.H(ReadInt());
+      }
+      if (this.PathExistsWithSuffix(partPath.M(), "/contentSha1")) 
+      {
+        part.S(base.NodeText());
+      }
+      if (this.PathExistsWithSuffix(partPath.M(), "/contentLength")) 
+      {
+        part.g(ReadLong());
+      }
+      partList.Add(part);
+
+      if (fireEvents)
+      {
+        FirePartList(part.b(), part.U(), part.W(), part.p(), part.x());
+      }
+    }
+  }
+
+
+  private void GetUploadUrl(string id, bool forPart, TextBuffer uploadUrl, TextBuffer uploadAuthToken) 
+  {
+    BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
+    Jm(forPart ? "fileId" : "bucketId", id);
+    a(uploadUrl.M(), 1, "");
+
+    this.SetPath("/json/uploadUrl");
+    uploadUrl.I(base.NodeText());
+    this.SetPath("/json/authorizationToken");
+    uploadAuthToken.I(base.NodeText());
+  }
+
+
+  private string UploadLargeFile(string bucketId, string fileName, long size) 
+  {
+    TextBuffer sourcePath = new TextBuffer();
+    bool sourceCreated = false;
+
+    try 
+    {
+      base.N = true;
+      this.mR();
+
+      // Check for an existing resumable upload state string.
+      bool resuming = this.largeFileId.T() > 0;
+
+      // Set up resumable upload if we need to; then begin or resume upload by part as
+      // appropriate and upload the input bytes.
+      if (!resuming) 
+      {
+        // A new upload starts at part 1. A resumed upload keeps the part number from
+        // SetResumableUploadState.
+        this.largeFileId.I(AppendPath(bucketId, fileName));
+        nextPartNumber = 1;
+      }
+      if (rct < size)
+      {
+        // The source may be staged to a temporary file. Its path is recorded so the finally block
+        // deletes it even when the upload throws.
+        if ((size > 0L || rcy != null) && this.mk())
+        {
+          // SHA1 includes this entire buffer regardless of its size.
+          ea(sourcePath);
+          AB(sourcePath.M(), true, requestBody, rcy);
+          sourceCreated = true;
+          size = el(sourcePath.M());
+        }
+        // Part URL and token are fetched only when the resume state did not supply both.
+        if (partUploadUrl.T() == 0 || this.partUploadAuthToken.T() == 0)
+        {
+          GetUploadUrl(this.largeFileId.M(), true, partUploadUrl, this.partUploadAuthToken);
+        }
+        this.q(size, requestBody, sourcePath.M());
+      }
+      FinishLargeFile(this.largeFileId.M());
+
+      // Return the completed fileId and reset state.
+      rdf.I(this.largeFileId.M());
+      // After finishing, the resume state is cleared so the next large upload starts a new file,
+      // and GetResumableUploadState returns "".
+      rct = 0L;
+      nextPartNumber = 0;
+      partUploadUrl.n();
+      this.partUploadAuthToken.n();
+      this.largeFileId.n();
+      return rdf.M();
+    }
+    finally
+    {
+      base.N = false;
+      if (sourceCreated) eM(sourcePath.M());
+      ResetRequestState();
+    }
+  }
+
+
+  private void UploadSimple(string uploadUrl, string uploadAuthToken, bool useSource) 
+  {
+    this.my();
+
+    TextBuffer sourcePath = new TextBuffer();
+    bool sourceCreated = false;
+    long length = eI(requestBody);
+    // The body length is recomputed from the staged file when one is created, so the length header
+    // matches what is sent.
+    if (useSource && (length > 0L || rcy != null) && this.mk()) 
+    {
+      // SHA1 includes this entire buffer regardless of its size.
+      ea(sourcePath);
+      AB(sourcePath.M(), true, requestBody, rcy);
+      sourceCreated = true;
+      length = el(sourcePath.M());
+    }
+    try 
+    {
+      eS(length); // HTTP body length.
+      this.ComputeSha1(sourcePath.M(), null, rdf);
+      this.q("X-Bz-Content-Sha1", rdf.M());
+      base.Nj(uploadAuthToken);
+      // An upload with no body still goes out as a POST with an empty body.
+      bool hasBody = eh(sourcePath.M());
+      if (hasBody)
+      {
+        SendRequestBody(uploadUrl, 2, requestBody.v(), requestBody.l(), true);
+      }
+      else 
+      {
+        a(uploadUrl, 2, "");
+      }
+    }
+    finally
+    { 
+      this.mH();
+      if (sourceCreated) eM(sourcePath.M());
+    }
+  }
+
+
+  protected internal override void UploadPartWithRetry(ByteBuffer part, long length) 
+  {
+    TextBuffer sha1 = new TextBuffer();
+    try 
+    {
+      try 
+      {
+        // SHA1 includes this entire buffer regardless of its size.
+        this.ComputeSha1("", part, sha1);
+        this.SendPart(part, sha1.M());
+      }
+      catch (ServiceException ex) 
+      {
+        // If a part upload fails because its upload token was rejected, get a new part upload
+        // URL and try once more; if the request still fails, the exception propagates to the caller.
+        if (ex.g() == 702) 
+        {
+          // While retryingPart is set, ResetRequestState skips the base reset and clears only the
+          // two header and parameter lists. The retried send therefore starts from the same part
+          // state.
+          retryingPart = true;
+          ResetRequestState();
+          // This refreshes partUploadUrl and partUploadAuthToken in place, so parts sent later in
+          // the same upload also use the new pair.
+          GetUploadUrl(this.largeFileId.M(), true, partUploadUrl, this.partUploadAuthToken);
+          this.SendPart(part, sha1.M());
+        }
+        else throw;
+      }
+    }
+    finally 
+    {
+      // This is cleared before the final reset so that reset performs the full base reset again.
+      retryingPart = false;
+      ResetRequestState();
+    }
+  }
+
+
+  private void SendPart(ByteBuffer part, string sha1) 
+  {
+    authContext = 3;
+    base.Nj(this.partUploadAuthToken.M());
+    base.S("X-Bz-Part-Number", nextPartNumber);
+    this.q("X-Bz-Content-Sha1", sha1);
+    SendRequestBody(partUploadUrl.M(), 2, part.v(), part.l(), true);
+    // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
+    // no parts once it has reached that size, which lets a resumed upload skip straight to
+    // finishing.
+    rct += part.l();
+    // The part number advances only after a send that did not throw, so a failed part is resent
+    // under the same number.
+    nextPartNumber++;
+  }
+
+
+  private void BuildRequestUrl(string url, TextBuffer result) 
+  {
+    result.I(url);
+    result.p();
+
+    // Add the configured extra parameters in the order configured.
+    int queryStart;
+    // Extra parameters are added before the URL's own query pairs, so they come first in the
+    // rebuilt query string.
+    for (int i = 0; i < extraParams.Count; i++) 
+    {
+      NameValuePair param = (NameValuePair)extraParams[i];
+      Jm(param.b(), param.n());
+    }
+
+    // Re-create the URL with the query string pairs taken into the parameter list.
+    queryStart = result.eR('?');
+    if (queryStart > -1)
+    {
+      StringList pairs = new StringList();
+      J(result.ef(queryStart + 1), "&", pairs);
+      // The query string is removed here and rebuilt afterward from the parameter list with each
+      // name and value encoded.
+      result.T(0, queryStart);
+
+      TextBuffer name = new TextBuffer();
+      TextBuffer value = new TextBuffer();
+      for (int i = 0; i < pairs.x(); i++)
+      {
+        name.I(pairs.H(i));
+        int separator = name.eR('=');
+        // A pair with no '=' or with nothing after it gets an empty value. A pair starting with
+        // '=' has no name and is dropped. Example: "a=1&b&=x" keeps a=1 and b= and drops =x.
+        if (separator < 0 || separator >= name.T() - 1)
+        {
+          value.n();
+        }
+        else if (separator > 0)
+        {
+          value.I(name.ef(separator + 1));
+          name.T(0, separator);
+        }
+        else
+        {
+          continue;
+        }
+        Jm(name.M(), value.M());
+      }
+    }
+    for (int i = 0; i < rda.Count; i++) 
+    {
+      NameValuePair pair = (NameValuePair)rda[i];
+      result.K(i > 0 ? '&' : '?');
+      result.eK(pair.b());
+      result.K('=');
+      result.eK(pair.n());
+    }
+  }
+
+
+  protected internal void ReadResponseHeaders() 
+  {
+    TextBuffer line = new TextBuffer();
+    HeaderParser parser = new HeaderParser();
+    HeaderEntry2 header = null;
+
+    parser.C(responseHeaders.M(), "\r\n");
+    parser.C(true);
+    while (parser.q()) 
+    {
+      line.I(parser.p());
+      int colon = line.eR(':');
+      // A line without a colon continues the previous header and is joined to it with a space.
+      // Such lines before the first header are ignored.
+      if (colon >= 0) // New header.
+      {
+        header = new HeaderEntry2();
+        header.p(line.M(), colon);
+        line.ep(colon + 1);
+        line.l();
+        header.Ps(line.M());
+        rcz.Add(header);
+      }
+      else if (header != null) // Value continued over multiple lines.
+      {
+        line.l();
+        header.PP(" ");
+        header.PP(line.M());
+      }
+    }
+  }
+
+
+  private void WriteRequestHeaders() 
+  {
+    TextBuffer headers = new TextBuffer();
+    NameValuePair header = null;
+    for (int i = 0; i < rcz.Count; i++) 
+    {
+      header = (NameValuePair)rcz[i];
+      headers.v(header.b());
+      headers.v(": ");
+      headers.v(header.n());
+      headers.v("\r\n");
+    }
+    base.QG(headers.M());
+  }
+
+
+  protected internal override void SendRequestBody(string url, int method, byte[] body, int length, bool isUpload) 
+  {
+    // A negative length means the whole array is sent.
+    if (length < 0) length = body.Length;
+
+    TextBuffer requestUrl = new TextBuffer();
+    try 
+    {
+      // Only requests that set no other context use the main auth token. Uploads and downloads set
+      // their own token first.
+      if (authContext == 0) 
+      {
+        this.Nj(authToken.M());
+      }
+      BuildRequestUrl(url, requestUrl);
+      ReadResponseHeaders();
+      WriteRequestHeaders();
+
+      et(requestUrl.M());
+      this.C(body, 0, length);
+
+      D(method, isUpload);
+    }
+    finally
+    { 
+      // Inside a multi-request operation (N set), this step is left to the operation's own finally
+      // block.
+      if (!base.N) this.mR();
+      this.mS();
+      ResetRequestState();
+    }
+  }
+
+
+//Protected and Internal Functions...
+  protected internal override void ResetRequestState() 
+  {
+    // authContext returns to 0 after every request, so each caller that needs another token sets
+    // it right before sending.
+    authContext = 0;
+    if (retryingPart)
+    {
+      rcz.Clear();
+      extraParams.Clear();
+    }
+    else base.ResetRequestState();
+    base.QQ("");
+    base.Qd("");
+    base.Nj("");
+    base.er("");
+    base.QG("");
+    base.NB("");
+  }
+
+
+  protected internal override void ParseErrorResponse(TextBuffer response) 
+  {
+    TextBuffer message = new TextBuffer();
+    this.ResetContentWriter();
+    try 
+    {
+      base.ContentWriter.I(response.M());
+      base.ContentWriter.jI();
+      base.ContentWriter.M("/json/code");
+      message.K("Server Error [%s]", new object[]{base.NodeText()});
+      if (base.PathExists("/json/message") && !IsNull()) 
+      {
+        message.M(": %s", new object[]{base.NodeText()});
+      }
+    }
+    catch (System.Exception) 
+    {
+      message.J(response.S());
+    }
+    if (message.et("bad_auth_token") || message.et("expired_auth_token")) 
+    {
+      // authContext records which token the failed request used. 0 is the main auth token, which
+      // is cleared so EnsureAuthorized signs in again on the next call. 1 is a download token
+      // (701). 2 is a simple upload or direct part upload (702). 3 is a part sent by SendPart: the
+      // cached part URL and token are cleared so a retry must fetch new ones (702).
+      int code = 700;
+      switch (authContext) 
+      {
+        case 0:
+        {
+          authToken.n();
+          break;
+        }
+        case 1:
+        {
+          code = 701;
+          break;
+        }
+        case 3:
+        {
+          this.partUploadAuthToken.n();
+          partUploadUrl.n();
+          code = 702;
+          break;
+        }
+        case 2:
+        {
+          code = 702;
+          break;
+        }
+      }
+      throw new ServiceException(code, message.M());
+    }
+    // A busy service is also reported as 702, so UploadPartWithRetry fetches a new part URL and
+    // resends for this case as well as for a rejected token.
+    if (message.et("service_unavailable") && message.et("busy")) 
+    {
+      throw new ServiceException(702, message.M());
+    }
+    if (message.et("unauthorized") || message.et("unsupported")) 
+    {
+      throw new ServiceException(603, message.M());
+    }
+    throw new ServiceException(600, message.M());
+  }
+
+
+//EventSink Firers...
+  public void FireAppKeyList(string aa, string ab, string ad, string af, string ah, long aj) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FireAppKeyList(aa, ab, ad, af, ah, aj);
+    }
+  }
+
+
+  public void FireBucketList(string aa, string ab, string ad, long af) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FireBucketList(aa, ab, ad, af);
+    }
+  }
+
+
+  public void FireFileList(string aa, string ab, string ad, long af, string ah, long aj, long al, string an, string ap) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FireFileList(aa, ab, ad, af, ah, aj, al, an, ap);
+    }
+  }
+
+
+  public override void FireFragmentComplete(int aa, int ab, bool[] ad) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FireFragmentComplete(aa, ab, ad);
+    }
+  }
+
+
+  public void FireMetadataList(string aa, string ab, string ad, string af) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FireMetadataList(aa, ab, ad, af);
+    }
+  }
+
+
+  public void FirePartList(int aa, string ab, long ad, long af, string ah) 
+  {
+    if (eventSink != null) 
+    {
+      eventSink.FirePartList(aa, ab, ad, af, ah);
+    }
+  }
+
+
+  //Working Variables...
+  private IClientEvents eventSink = null;				// EventSink
+
+  private bool listWithMetadata;
+  private int maxAppKeyResults;
+  private int maxPartResults;
+  private int maxResults;
+  private bool sendMetadataOnCopy;
+  protected internal long SimpleUploadLimit;
+  private int nextPartNumber;
+  private int authContext;
+  private bool credentialsChanged;
+  private bool retryingPart;
+  private int lastListMode;
+  private AccountInfo2 accountInfo  = new AccountInfo2();
+  private ObjectList appKeys = new ObjectList();
+  private ObjectList buckets = new ObjectList();
+  private ObjectList files = new ObjectList();
+  private ObjectList metadata = new ObjectList();
+  private ObjectList parts = new ObjectList();
+  private ObjectList extraParams = new ObjectList();
+  private TextBuffer apiUrl = new TextBuffer();
+  private TextBuffer keyPagingToken = new TextBuffer();
+  private TextBuffer applicationKey = new TextBuffer();
+  private TextBuffer applicationKeyId = new TextBuffer();
+  private TextBuffer clientModifiedTime = new TextBuffer();
+  private TextBuffer contentType = new TextBuffer();
+  private TextBuffer delimiter = new TextBuffer();
+  private TextBuffer downloadAuthToken = new TextBuffer();
+  private TextBuffer downloadUrl = new TextBuffer();
+  private ByteBuffer requestBody  = new ByteBuffer();
+  private TextBuffer fileListToken = new TextBuffer();
+  private TextBuffer ifRevision = new TextBuffer();
+  private TextBuffer partPagingToken = new TextBuffer();
+  private TextBuffer namePrefix = new TextBuffer();
+  private TextBuffer responseHeaders = new TextBuffer();
+  private TextBuffer fileVersionToken = new TextBuffer();
+  private TextBuffer partUploadAuthToken = new TextBuffer();
+  private TextBuffer largeFileId = new TextBuffer();
+  private TextBuffer partUploadUrl = new TextBuffer();
+  private TextBuffer authToken = new TextBuffer();
+}
+
+}

@@ -1,0 +1,1140 @@
+namespace CloudStorage {
+    /// <summary>
+    /// Encoders and decoders for HTML entities, code pages, Punycode, UTF-7, HMAC and yEnc.
+    /// </summary>
+    /// <seealso cref="IConnectionSettings" />
+    internal sealed partial class CodecOptions : IConnectionSettings {
+
+        /// <summary>
+        /// Converts pairs of hexadecimal digits to bytes.
+        /// </summary><param name="source">The source.</param><param name="sourceOffset">The source offset.</param><param name="target">The target.</param><param name="targetOffset">The target offset.</param><param name="count">The number of hex digits.</param>
+        /// <returns>The number of bytes written.</returns>
+        private static int HexDecodeInto(byte[] source, int sourceOffset, byte[] target, int targetOffset, int count) {
+            int written = 0;
+            int digit = 0;
+            for (int i = 0; i < count; i += 2) {
+                digit = source[sourceOffset + i];
+                target[targetOffset + written] = (byte)(digit - (digit > 96 ? 87 : digit > 64 ? 55 : 48) << 4 & 240);
+                digit = source[sourceOffset + i + 1];
+                target[targetOffset + written++] |= (byte)(digit - (digit > 96 ? 87 : digit > 64 ? 55 : 48) & 15);
+            }
+            return written;
+        }
+
+        /// <summary>
+        /// Converts two hexadecimal digits to a byte.
+        /// </summary><param name="source">The source.</param><param name="offset">The offset.</param>
+        /// <returns>System.Byte.</returns>
+        public static byte HexDecodeByte(byte[] source, int offset) {
+            byte[] result = new byte[1];
+            HexDecodeInto(source, offset, result, 0, 2);
+            return result[0];
+        }
+
+        /// <summary>
+        /// Decodes HTML entities in the input.
+        /// </summary>
+        private void DecodeHtmlEntities() {
+            ByteBuffer3 input = new ByteBuffer3();
+            byte[] chunk = new byte[1000];
+            int read;
+            while (!((read = Source.uA(chunk)) == -1)) {
+                ReportProgress();
+                input.C(chunk, 0, read);
+            }
+            string text = StringUtil2.VY(input.M());
+            // holds the decoded text
+            TextBuilder decoded = new TextBuilder();
+            TextBuilder entity = new TextBuilder();
+            // is true while an encoded section is being read
+            bool inEntity = false;
+            for (int i = 0; i < text.Length; i++) {
+                char ch = text[i];
+                if (inEntity) // in encoded section
+                {
+                    if (ch == ';') // decode encoded section
+                    {
+                        string name = entity.M();
+                        // decode
+                        if (name.StartsWith("#", System.StringComparison.Ordinal)) {
+                            // decode number
+                            int codePoint = int.Parse(StringUtil2.md(name, 1));
+                            decoded.uz(CodePointToString(codePoint));
+                        } else if (StringUtil2.my(name, "lt")) {
+                            decoded.uz('<');
+                        } else if (StringUtil2.my(name, "gt")) {
+                            decoded.uz('>');
+                        } else if (StringUtil2.my(name, "apos")) {
+                            decoded.uz('\'');
+                        } else if (StringUtil2.my(name, "quot")) {
+                            decoded.uz('"');
+                        } else if (StringUtil2.my(name, "amp")) {
+                            decoded.uz('&');
+                        } else if (StringUtil2.my(name, "gt")) {
+                            decoded.uz('>');
+                        }
+                        // end decode
+                        inEntity = false;
+                        entity.M(0);
+                    } else { // continue building encoded string
+                        entity.uz(ch);
+                    }
+                } else if (ch == '&') { // start of encoded section
+                    inEntity = true;
+                } else { // not start of encoded section
+                    decoded.uz(ch);
+                }
+            } // an unterminated section is written as it stands
+            if (inEntity) decoded.uz("&" + entity.M());
+            OutputStream.dj(EncodingHelpers.o(decoded.M()));
+        }
+
+        /// <summary>
+        /// Asynchronously decodes HTML entities in the input.
+        /// </summary>
+        /// <returns>Task.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.HtmlEntityReader))]
+
+        private System.Threading.Tasks.Task DecodeHtmlEntitiesAsync() {
+            CodecOptions.HtmlEntityReader machine = new CodecOptions.HtmlEntityReader();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.HtmlEntityReader>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Encodes the input as HTML entities.
+        /// </summary>
+        private void EncodeHtmlEntities() {
+            ByteBuffer3 input = new ByteBuffer3();
+            byte[] chunk = new byte[1000];
+            int read;
+            while (!((read = Source.uA(chunk)) == -1)) {
+                ReportProgress();
+                input.C(chunk, 0, read);
+            }
+            string text = EncodingHelpers.Y(input.M());
+            if ((object)text == null) return;
+            TextBuilder encoded = new TextBuilder(text.Length);
+            for (int i = 0; i < text.Length; i++) {
+                char ch = text[i];
+                // non-ascii chars will always get encoded
+                if (ch > 127) {
+                    if (ch < 256 || !(i < text.Length - 1)) {
+                        encoded.uz("&#" + (int)ch + ";");
+                    } else if (i < text.Length - 1) {
+                        // test for surrogate pair
+                        char next = text[i + 1];
+                        if (char.IsSurrogatePair(ch, next)) {
+                            encoded.uz("&#" + ToCodePoint(ch, next) + ";");
+                            i++;
+                        } else {
+                            encoded.uz("&#" + (int)ch + ";");
+                        }
+                    }
+                } else {
+                    // tab, newline and carriage return are written unchanged
+                    if (ch == '\t' || ch == '\n' || ch == '\r') {
+                        encoded.uz(ch);
+                    } else {
+                        switch (ch) {
+                            case '<': encoded.uz("&lt;"); break;
+                            case '>': encoded.uz("&gt;"); break;
+                            case '\'': encoded.uz("&apos;"); break;
+                            case '"': encoded.uz("&quot;"); break;
+                            case '&': encoded.uz("&amp;"); break;
+                            default: encoded.uz(ch); break;
+                        }
+                    }
+                }
+            }
+            OutputStream.dj(StringUtil2.Vo(encoded.M()));
+        }
+
+        /// <summary>
+        /// Asynchronously encodes the input as HTML entities.
+        /// </summary>
+        /// <returns>Task.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.HtmlEntityWriter))]
+
+        private System.Threading.Tasks.Task EncodeHtmlEntitiesAsync() {
+            CodecOptions.HtmlEntityWriter machine = new CodecOptions.HtmlEntityWriter();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.HtmlEntityWriter>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Converts a surrogate pair to a code point.
+        /// </summary>
+        /// <param name="high">The high surrogate.</param>
+        /// <param name="low">The low surrogate.</param>
+        /// <returns>System.Int32.</returns>
+        private static int ToCodePoint(char high, char low) {
+            return char.ConvertToUtf32(high, low);
+        }
+
+        /// <summary>
+        /// Converts a code point to a string.
+        /// </summary>
+        /// <param name="codePoint">The code point.</param>
+        /// <returns>System.String.</returns>
+        private static string CodePointToString(int codePoint) {
+            return char.ConvertFromUtf32(codePoint);
+        }
+
+        /// <summary>
+        /// Converts UTF-8 input to the legacy code page.
+        /// </summary>
+        private void TranscodeFromUtf8() {
+            byte[] chunk = new byte[2048];
+            int read;
+            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+                ReportProgress();
+                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.K(), chunk, 0, read);
+                OutputStream.f(converted, 0, converted.Length);
+            }
+        }
+
+        /// <summary>
+        /// Converts legacy code page input to UTF-8.
+        /// </summary>
+        private void TranscodeToUtf8() {
+            byte[] chunk = new byte[2048];
+            int read;
+            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+                ReportProgress();
+                byte[] converted = System.Text.Encoding.Convert(StringUtil2.K(), System.Text.Encoding.UTF8, chunk, 0, read);
+                OutputStream.f(converted, 0, converted.Length);
+            }
+        }
+
+        /// <summary>
+        /// Encodes the input as Punycode.
+        /// </summary>
+        private void PunycodeEncodeStream() {
+            ByteBuffer3 input = new ByteBuffer3();
+            byte[] chunk = new byte[1000];
+            int read;
+            while (!((read = Source.uA(chunk)) == -1)) {
+                ReportProgress();
+                input.C(chunk, 0, read);
+            }
+            string text = EncodingHelpers.Y(input.M());
+            if ((object)text == null) return;
+            string encoded = PunycodeEncode(text);
+            OutputStream.dj(EncodingHelpers.o(encoded));
+        }
+
+        /// <summary>
+        /// Asynchronously encodes the input as Punycode.
+        /// </summary>
+        /// <returns>Task.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.Utf7ReadMachine))]
+
+        private System.Threading.Tasks.Task PunycodeEncodeStreamAsync() {
+            CodecOptions.Utf7ReadMachine machine = new CodecOptions.Utf7ReadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.Utf7ReadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Decodes Punycode input.
+        /// </summary>
+        private void PunycodeDecodeStream() {
+            ByteBuffer3 input = new ByteBuffer3();
+            byte[] chunk = new byte[1000];
+            int read;
+            while (!((read = Source.uA(chunk)) == -1)) {
+                ReportProgress();
+                input.C(chunk, 0, read);
+            }
+            string text = EncodingHelpers.Y(input.M());
+            if ((object)text == null) return;
+            string decoded = PunycodeDecode(text);
+            OutputStream.dj(EncodingHelpers.o(decoded));
+        }
+
+        /// <summary>
+        /// Asynchronously decodes Punycode input.
+        /// </summary>
+        /// <returns>Task.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.ReadAndDecodeMachine))]
+
+        private System.Threading.Tasks.Task PunycodeDecodeStreamAsync() {
+            CodecOptions.ReadAndDecodeMachine machine = new CodecOptions.ReadAndDecodeMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.ReadAndDecodeMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Converts a string to punycode.
+        /// </summary><param name="input">The input.</param>
+        /// <returns>System.String.</returns>
+        /// <exception cref="ApiException">Punycode overflow</exception>
+        public static string PunycodeEncode(string input) {
+            if (StringUtil2.VH(input)) return ""; else {
+                TextBuffer2 output = new TextBuffer2();
+                // initial code point
+                int codePoint = 128;
+                // initial bias
+                int bias = 72;
+                // copy basic ASCII to output
+                int handled, basicCount, delta;
+                for (int i = 0; i < input.Length; i++) {
+                    if (input[i] < 128) { // basic
+                        output.r(input[i]);
+                    }
+                }
+                // if there were ascii chars append a '-'
+                handled = basicCount = output.W();
+                if (basicCount > 0) output.r('-');
+                delta = 0;
+                // main encoding loop : encode calculated delta
+                while (handled < input.Length) {
+                    // find smallest value available for encoding
+                    // deltas are encoded as small as possible
+                    int next = int.MaxValue;
+                    for (int i = 0; i < input.Length; i++) {
+                        if (input[i] >= codePoint && input[i] < next) next = input[i];
+                    }
+                    if (next - codePoint > (int.MaxValue - delta) / (handled + 1)) throw new ApiException(202, "Punycode overflow");
+                    // delta grows by the skipped code points for each handled char
+                    delta += (next - codePoint) * (handled + 1);
+                    codePoint = next;
+                    for (int i = 0; i < input.Length; i++) {
+                        if (input[i] < codePoint) {
+                            if ((delta = delta + 1) == 0) throw new ApiException(202, "Punycode overflow");
+                        }
+                        if (input[i] == codePoint) {
+                            // encode delta as a variable-length integer
+                            int remaining = delta;
+                            int step = 36;
+                            for (; ; ) {
+                                int threshold = step <= bias ? 1 : step >= bias + 26 ? 26 : step - bias;
+                                if (remaining < threshold) {
+                                    break;
+                                }
+                                output.r(PunycodeDigitChar(threshold + (remaining - threshold) % (36 - threshold)));
+                                remaining = (remaining - threshold) / (36 - threshold);
+                                step += 36;
+                            }
+                            output.r(PunycodeDigitChar(remaining));
+                            // calculate new bias for new unicode value
+                            bias = PunycodeAdapt(delta, handled + 1, handled == basicCount);
+                            delta = 0;
+                            handled++;
+                        }
+                    }
+                    delta++;
+                    codePoint++;
+                }
+                return output.K();
+            }
+        }
+
+        /// <summary>
+        /// Converts punycode to a string.
+        /// </summary><param name="input">The input.</param>
+        /// <returns>System.String.</returns>
+        /// <exception cref="ApiException">Invalid input.</exception>
+        /// <exception cref="ApiException">Punycode overflow</exception>
+        public static string PunycodeDecode(string input) {
+            if (StringUtil2.VH(input)) return ""; else {
+                TextBuilder output = new TextBuilder();
+                // initial code point and bias
+                int codePoint = 128;
+                int bias = 72;
+                // copy up to last '-' to output as ascii
+                int delimiter, index;
+                delimiter = index = 0;
+                for (; index < input.Length; index++) {
+                    if (input[index] == '-') delimiter = index;
+                }
+                index = 0;
+                for (; index < delimiter; index++) {
+                    if (!(input[index] < 128)) throw new ApiException(202, "Invalid input.");
+                    output.uz(input[index]);
+                }
+                int inputPos = delimiter > 0 ? delimiter + 1 : 0;
+                index = 0;
+                while (inputPos < input.Length) {
+                    int oldIndex = index;
+                    int weight = 1;
+                    int step = 36;
+                    for (; ; ) {
+                        if (!(inputPos < input.Length)) throw new ApiException(202, "Invalid input.");
+                        int digit = PunycodeDigitValue(input[inputPos++]);
+                        if (!(digit < 36)) throw new ApiException(202, "Invalid input.");
+                        if (digit > (int.MaxValue - index) / weight) throw new ApiException(202, "Punycode overflow");
+                        index += digit * weight;
+                        int threshold = step <= bias ? 1 : step >= bias + 26 ? 26 : step - bias;
+                        if (digit < threshold) {
+                            break;
+                        }
+                        if (weight > int.MaxValue / (36 - threshold)) throw new ApiException(202, "Punycode overflow");
+                        weight *= 36 - threshold;
+                        step += 36;
+                    }
+                    bias = PunycodeAdapt(index - oldIndex, output.x() + 1, oldIndex == 0);
+                    if (index / (output.x() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
+                    codePoint += index / (output.x() + 1);
+                    index %= output.x() + 1;
+                    output.W(index, new char[] { (char)codePoint });
+                    index++;
+                }
+                return output.M();
+            }
+        }
+
+        /// <summary>
+        /// Calculates the basic punycode digit.
+        /// </summary>
+        /// <param name="codePoint">The code point.</param>
+        /// <returns>System.Int32.</returns>
+        private static int PunycodeDigitValue(int codePoint) {
+            if (codePoint >= 48 && !(codePoint > 57)) return codePoint - 48 + 26;
+            else if (codePoint >= 97 && !(codePoint > 122)) return codePoint - 97;
+            else if (codePoint >= 65 && !(codePoint > 90)) return codePoint - 65; else return 36;
+        }
+
+        /// <summary>
+        /// Returns the character for a punycode digit.
+        /// </summary>
+        /// <param name="digit">The digit.</param>
+        /// <returns>System.Char.</returns>
+        private static char PunycodeDigitChar(int digit) {
+            if (digit > 25) return (char)(digit - 26 + 48); else return (char)(digit + 97);
+        }
+
+        /// <summary>
+        /// Adapts the bias.
+        /// </summary>
+        /// <param name="delta">The delta.</param>
+        /// <param name="numPoints">The numpoints.</param>
+        /// <param name="firstTime">if set to <c>true</c> [firsttime].</param>
+        /// <returns>System.Int32.</returns>
+        private static int PunycodeAdapt(int delta, int numPoints, bool firstTime) {
+            delta = firstTime ? delta / 700 : delta >> 1;
+            delta += delta / numPoints;
+            int k = 0;
+            // calculate number of expected digits from prognosis
+            for (k = 0; delta > ((36 - 1) * 26) / 2; k += 36) {
+                // loop until scale back is done
+                delta /= (36 - 1);
+            }
+            return k + (36 - 1 + 1) * delta / (delta + 38);
+        }
+
+        /// <summary>
+        /// Decodes UTF-7.
+        /// </summary><param name="data">The data.</param>
+        /// <returns>System.String.</returns>
+        internal string Utf7Decode(string data) {
+            byte[] shift = new byte[] { 43, 45 };
+            if (isModifiedUtf7) shift[0] = 38;
+            TextBuilder result = new TextBuilder();
+            ByteBuffer3 encoded = new ByteBuffer3();
+            int read;
+            bool inBase64 = false;
+            ByteArrayTarget decodedTarget = new ByteArrayTarget();
+            IAuthMethod input = Source;
+            bool fromStream = true;
+            if ((object)data != null) {
+                fromStream = false;
+                input = new ByteArraySource(StringUtil2.Vo(data));
+            }
+            // read base64 data from the input and convert it to UTF-16,
+            // also for modified UTF-7.
+            while (true) {
+                if (fromStream) ReportProgress();
+                read = input.uA();
+                if (read < 0) return result.M();
+                byte value = (byte)(read & 0x007f);
+                if (!inBase64 && value == shift[0]) {
+                    // start decode session
+                    inBase64 = true;
+                    encoded.x();
+                } else if (inBase64 && value == shift[1]) {
+                    // end decode session
+                    inBase64 = false;
+                    if (encoded.H() == 0) {
+                        // was + - char 
+                        if (fromStream) OutputStream.dj(shift[0]); else result.uz((char)(shift[0] & 0xff));
+                    } else {
+                        // try add missing =:s
+                        while (encoded.H() % 4 != 0) {
+                            encoded.S(61);
+                        }
+                        ByteArraySource base64Source = new ByteArraySource(encoded.M());
+                        decodedTarget.p();
+                        this.DecodeBase64Core(base64Source, decodedTarget, false);
+                        byte[] bytes = decodedTarget.r();
+                        TextBuilder chars = new TextBuilder();
+                        for (int i = 0; i < bytes.Length; i += 2) {
+                            chars.uz((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
+                        }
+                        if (fromStream) OutputStream.dj(StringUtil2.Vo(chars.M())); else result.uz(chars.M());
+                    }
+                } else if (!inBase64) {
+                    // normal char                     
+                    if (fromStream) OutputStream.dj(value); else result.uz((char)(value & 0xff));
+                } else {
+                    // decoding session, convert , to /
+                    if (isModifiedUtf7 && value == 44) value = 47;
+                    encoded.S(value);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously decodes UTF-7.
+        /// </summary><param name="data">The data.</param>
+        /// <returns>Task&lt;System.String&gt;.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.Utf7Decoder))]
+
+        internal System.Threading.Tasks.Task<string> Utf7DecodeAsync(string data) {
+            CodecOptions.Utf7Decoder machine = new CodecOptions.Utf7Decoder();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Input = data;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.Utf7Decoder>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Encodes UTF-7.
+        /// </summary><param name="data">The data.</param>
+        /// <returns>System.String.</returns>
+        internal string Utf7Encode(string data) {
+            // if data is specified the input stream is not read
+            // collects the bytes read from the input stream
+            ByteBuffer3 input = new ByteBuffer3();
+            // collects the utf7 encoded bytes
+            ByteBuffer3 output = new ByteBuffer3();
+            string text;
+            // true when the text is read from the input stream
+            bool fromStream;
+            if ((object)data != null) {
+                text = data;
+                fromStream = false;
+            } else { // read all bytes from input stream
+                byte[] chunk = new byte[1000];
+                int read;
+                while (!((read = Source.uA(chunk)) == -1)) {
+                    ReportProgress();
+                    input.C(chunk, 0, read);
+                }
+                text = EncodingHelpers.Y(input.M());
+                fromStream = true;
+            }
+            if ((object)text == null) return output.K(); else {
+                // shift-in and shift-out characters
+                byte[] shift = new byte[] { 43, 45 };
+                if (isModifiedUtf7) shift[0] = 38;
+                // used to convert char to bytes
+                byte[] pair = new byte[2];
+                ByteBuffer3 pending = new ByteBuffer3();
+                for (int i = 0; i < text.Length; i++) {
+                    pair[0] = (byte)(text[i] >> 8);
+                    pair[1] = (byte)text[i];
+                    if (pair[0] != 0) {
+                        pending.J(pair);
+                    } else if (pair[1] == shift[0]) {
+                        if (fromStream) {
+                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
+                            OutputStream.dj(shift);
+                        } else {
+                            output.J(this.Utf7FlushBits(pending, shift));
+                            output.J(shift);
+                        }
+                    } else if ((isModifiedUtf7 &&
+                        pair[1] >= 32 && !(pair[1] > 126)) ||
+                        !isModifiedUtf7 && (
+                        pair[1] >= 39 && pair[1] <= 41 ||
+                        pair[1] >= 44 && pair[1] <= 58 ||
+                        pair[1] == 63 ||
+                        pair[1] >= 65 && pair[1] <= 90 ||
+                        pair[1] >= 97 && pair[1] <= 122 ||
+                        pair[1] == 32 || pair[1] == 9 || pair[1] == 13 || pair[1] == 10)) {
+                        if (fromStream) {
+                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
+                            OutputStream.dj(pair[1]);
+                        } else {
+                            output.J(this.Utf7FlushBits(pending, shift));
+                            output.S((ushort)(pair[1] & 0xff));
+                        }
+                    } else {
+                        pending.J(pair);
+                    }
+                }
+                if (fromStream) {
+                    OutputStream.dj(this.Utf7FlushBits(pending, shift));
+                } else {
+                    output.J(this.Utf7FlushBits(pending, shift));
+                }
+                return output.K();
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously encodes UTF-7.
+        /// </summary><param name="data">The data.</param>
+        /// <returns>Task&lt;System.String&gt;.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.Utf7Encoder))]
+
+        internal System.Threading.Tasks.Task<string> Utf7EncodeAsync(string data) {
+            CodecOptions.Utf7Encoder machine = new CodecOptions.Utf7Encoder();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Input = data;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.Utf7Encoder>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Encodes the buffered UTF-16 bytes as a shifted base64 section.
+        /// </summary><param name="pending">The buffered bytes.</param><param name="shift">The shift characters.</param>
+        /// <returns>System.Byte[].</returns>
+        private byte[] Utf7FlushBits(ByteBuffer3 pending, byte[] shift) {
+            if (pending == null || !(pending.H() > 0)) return CharsetHolder.awa; else {
+                ByteArraySource source = new ByteArraySource(pending.M());
+                ByteArrayTarget target = new ByteArrayTarget();
+                target.dj(shift[0]);
+                this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
+                target.dj(shift[1]);
+                byte[] encoded = target.r();
+                // modified UTF-7 uses ',' in place of '/'
+                if (isModifiedUtf7) {
+                    for (int i = 0; i < encoded.Length; i++) {
+                        if (encoded[i] == 47) encoded[i] = 44;
+                    }
+                }
+                pending.x();
+                return encoded;
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously encodes the buffered UTF-16 bytes as a shifted base64 section.
+        /// </summary><param name="pending">The buffered bytes.</param><param name="shift">The shift characters.</param>
+        /// <returns>System.Byte[].</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.Base64Utf16Encoder))]
+
+        private System.Threading.Tasks.Task<byte[]> Utf7FlushBitsAsync(ByteBuffer3 pending, byte[] shift) {
+            CodecOptions.Base64Utf16Encoder machine = new CodecOptions.Base64Utf16Encoder();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<byte[]>.Create();
+            machine.Owner = this;
+            machine.sourceStream = pending;
+            machine.sourceBytes = shift;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.Base64Utf16Encoder>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Writes the HMAC of the input.
+        /// </summary>
+        /// <exception cref="ApiException">The HMAC algorithm is not supported.</exception>
+        private void WriteHmac() {
+            try {
+                string[] parts = StringUtil2.x(hashName, "-", true);
+                int lengthIndex = 1;
+                string algorithm = null;
+                if (StringUtil2.my("SHA1", parts[0])) {
+                    algorithm = "HMACSHA1";
+                } else if (StringUtil2.my("MD5", parts[0])) {
+                    algorithm = "HMACMD5";
+                } else if (StringUtil2.my("RIPEMD160", parts[0])) {
+                    algorithm = "HMACRIPEMD160";
+                } else if (StringUtil2.my("SHA", parts[0]) && parts.Length == 2) {
+                    lengthIndex = 2;
+                    if (StringUtil2.my("224", parts[1])) {
+                        algorithm = "HMACSHA224";
+                    } else if (StringUtil2.my("256", parts[1])) {
+                        algorithm = "HMACSHA256";
+                    } else if (StringUtil2.my("384", parts[1])) {
+                        algorithm = "HMACSHA384";
+                    } else if (StringUtil2.my("512", parts[1])) {
+                        algorithm = "HMACSHA512";
+                    }
+                }
+                if ((object)algorithm == null) {
+                    throw new ApiException(19, "HMAC algorithm \"" + parts[0] + "\" is not supported.");
+                }
+                byte[] hash = ComputeKeyedHash(algorithm);
+                // truncate to the requested number of bits
+                int length = hash.Length;
+                if (parts.Length > lengthIndex) {
+                    length = System.Math.Min(length, int.Parse(parts[lengthIndex]) / 8);
+                }
+                OutputStream.f(hash, 0, length);
+            } catch (System.Exception ex) {
+                throw new ApiException(19, ApiException.b(ex));
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously writes the HMAC of the input.
+        /// </summary>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.HmacSetupMachine))]
+        private System.Threading.Tasks.Task WriteHmacAsync() {
+            CodecOptions.HmacSetupMachine machine = new CodecOptions.HmacSetupMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.HmacSetupMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Computes the keyed hash of the input.
+        /// </summary><param name="algorithm">The algorithm.</param>
+        /// <returns>System.Byte[].</returns>
+        private byte[] ComputeKeyedHash(string algorithm) {
+            System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.Z(algorithm);
+            HashFactory.K(hmac, hmacKey);
+            byte[] hash = hmac.ComputeHash((System.IO.Stream)Source);
+            return hash;
+        }
+
+        /// <summary>
+        /// Asynchronously computes the keyed hash of the input.
+        /// </summary><param name="algorithm">The algorithm.</param>
+        /// <returns>Task&lt;System.Byte[]&gt;.</returns>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.HashOfStreamMachine))]
+
+        private System.Threading.Tasks.Task<byte[]> ComputeKeyedHashAsync(string algorithm) {
+            CodecOptions.HashOfStreamMachine machine = new CodecOptions.HashOfStreamMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<byte[]>.Create();
+            machine.Owner = this;
+            machine.KeyText = algorithm;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.HashOfStreamMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Creates the yEnc header line.
+        /// </summary><param name="part">The part.</param><param name="lineSize">Size of the line.</param><param name="fileSize">Size of the file.</param><param name="name">Name of the file.</param>
+        /// <returns>System.String.</returns>
+        private string BuildYBeginHeader(int part, int lineSize, long fileSize, string name) {
+            TextBuilder header = new TextBuilder("=ybegin");
+            if (part > 0) {
+                header.uz(" part=" + part);
+            }
+            header.uz(" line=" + lineSize);
+            header.uz(" size=" + fileSize);
+            if (name.Length > 0) {
+                header.uz(" name=" + name);
+            }
+            return header.M();
+        }
+
+        /// <summary>
+        /// Creates the yEnc trailer line.
+        /// </summary><param name="size">The size.</param><param name="fullCrc">The full CRC.</param>
+        /// <returns>System.String.</returns>
+        private string BuildYEndTrailer(long size, Crc32 fullCrc) {
+            string trailer = "=yend size=" + size;
+            if (fullCrc != null) {
+                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+            }
+            return trailer;
+        }
+
+        /// <summary>
+        /// Creates the yEnc part line.
+        /// </summary><param name="begin">The begin.</param><param name="length">The length.</param>
+        /// <returns>System.String.</returns>
+        private string BuildYPartLine(long begin, long length) {
+            return "=ypart begin=" + (begin + 1) + " end=" + (begin + length);
+        }
+
+        /// <summary>
+        /// Creates the yEnc trailer line of a part.
+        /// </summary><param name="part">The part.</param><param name="partSize">The part size.</param><param name="partCrc">The part CRC.</param><param name="fullCrc">The full CRC.</param>
+        /// <returns>System.String.</returns>
+        private string BuildYEndPartTrailer(long part, long partSize, Crc32 partCrc, Crc32 fullCrc) {
+            string trailer = "=yend size=" + partSize +
+                " part=" + part +
+                " pcrc32=" + StringUtil2.W(partCrc.uf(), 4, isDisposed);
+            if (fullCrc != null) {
+                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+            }
+            return trailer;
+        }
+
+        /// <summary>
+        /// Writes the yEnc encoded body.
+        /// </summary><param name="count">The count.</param><param name="partCrc">The part CRC.</param><param name="fullCrc">The full CRC.</param>
+        private void WriteEncodedBody(long count, Crc32 partCrc, Crc32 fullCrc) {
+            byte[] line = new byte[ChunkSize + 1];
+            int length = 0;
+            while (count > 0) {
+                int value = Source.uA();
+                ReportProgress();
+                // end of input
+                if (value == -1) {
+                    throw new System.Exception();
+                }
+                // update crc
+                if (partCrc != null) {
+                    partCrc.p(value);
+                }
+                if (fullCrc != null) {
+                    fullCrc.p(value);
+                }
+                byte encoded = (byte)(value + 42);
+                //escape null, newline, carriage return, equal sign
+                if (encoded == 0 || encoded == 10 || encoded == 13 || encoded == 61) {
+                    line[length++] = 61;           // escape
+                    line[length++] = (byte)(encoded + 64);
+                } else {
+                    line[length++] = encoded;
+                }
+                if (length >= ChunkSize) {
+                    OutputStream.f(line, 0, length);
+                    OutputStream.dj(CharsetHolder.awe);
+                    length = 0;
+                }
+                count--;
+            }
+            // write the last, shorter line
+            if (length > 0) {
+                OutputStream.f(line, 0, length);
+                OutputStream.dj(CharsetHolder.awe);
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously writes the yEnc encoded body.
+        /// </summary><param name="count">The count.</param><param name="partCrc">The part CRC.</param><param name="fullCrc">The full CRC.</param>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.YEncEncodeMachine))]
+
+        private System.Threading.Tasks.Task WriteEncodedBodyAsync(long count, Crc32 partCrc, Crc32 fullCrc) {
+            CodecOptions.YEncEncodeMachine machine = new CodecOptions.YEncEncodeMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.RemainingCount = count;
+            machine.FirstSink = partCrc;
+            machine.SecondSink = fullCrc;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.YEncEncodeMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Writes the input yEnc encoded.
+        /// </summary>
+        /// <exception cref="ApiException">ApiException</exception>
+        internal void WriteYEncStream() {
+            try {
+                long size = Source.uB();
+                Crc32 fullCrc = bufferCount == 0 ? null : new Crc32();
+                // do multipart
+                if (size > partSize && partSize > 0) {
+                    long done = 0;         // bytes handled
+                    int part = 1;          // part
+                    while (done < size) {
+                        Crc32 partCrc = new Crc32();
+                        OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(part, ChunkSize, size, fileName) + "\r\n"));
+                        long length = done + partSize > size ? size - done : partSize;
+                        OutputStream.dj(EncodingHelpers.o(this.BuildYPartLine(done, length) + "\r\n"));
+                        WriteEncodedBody(length, partCrc, fullCrc);
+                        // count, part crc, full crc
+                        string trailer = this.BuildYEndPartTrailer(part, length, partCrc, done + length == size ? fullCrc : null) + "\r\n";
+                        OutputStream.dj(EncodingHelpers.o(trailer));
+                        done += length;
+                        part++;
+                    }
+                } else {
+                    // do non-multipart
+                    // write first line
+                    OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(0, ChunkSize, size, fileName) + "\r\n"));
+                    // make yenc
+                    WriteEncodedBody(size, null, fullCrc);
+                    string trailer = this.BuildYEndTrailer(size, fullCrc); // write last line
+                    OutputStream.dj(EncodingHelpers.o(trailer));
+                }
+            } catch (System.Exception ex) {
+                throw new ApiException(ex);
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously writes the input yEnc encoded.
+        /// </summary>
+        /// <exception cref="ApiException">ApiException</exception>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.PartWriteMachine))]
+
+        internal System.Threading.Tasks.Task WriteYEncStreamAsync() {
+            CodecOptions.PartWriteMachine machine = new CodecOptions.PartWriteMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.PartWriteMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Checks that the line starts with the expected keyword.
+        /// </summary><param name="line">The line.</param><param name="head">The head.</param>
+        /// <exception cref="ApiException">ApiException</exception>
+        private void RequirePrefix(string line, string head) {
+            if (!line.StartsWith(head, System.StringComparison.Ordinal)) {
+                throw new ApiException(1, "Protocol error. " + head + " not found.");
+            }
+        }
+
+        /// <summary>
+        /// Reads the number that follows the keyword in a line.
+        /// </summary><param name="line">The line.</param><param name="head">The head.</param>
+        /// <returns>System.Int32.</returns>
+        /// <exception cref="ApiException">ApiException</exception>
+        private int ParseTrailerNumber(string line, string head) {
+            int start = line.IndexOf(head, System.StringComparison.Ordinal);
+            if (start != -1) {
+                try {
+                    int end = line.IndexOf(" ", start + head.Length, System.StringComparison.Ordinal);
+                    if (end == -1) {
+                        end = line.IndexOf("\t", start + head.Length, System.StringComparison.Ordinal);
+                    }
+                    if (end == -1) {
+                        end = line.Length;
+                    }
+                    return (int)StringUtil2.VT(StringUtil2.K(line, start + head.Length, end));
+                } catch (System.Exception) {
+                    throw new ApiException(1, "Protocol error. Trailer line contains an invalid " + head + " value.");
+                }
+            } else {
+                throw new ApiException(1, "Protocol error. Trailer line does not contain a " + head + " value.");
+            }
+        }
+
+        /// <summary>
+        /// Checks the CRC in the specified line.
+        /// </summary><param name="line">The line.</param><param name="head">The head.</param><param name="crc">The crc32.</param>
+        /// <exception cref="ApiException">ApiException</exception>
+        private void VerifyTrailerCrc(string line, string head, Crc32 crc) {
+            if (this.ParseTrailerNumber(line, head) != (int)crc.uf()) {
+                throw new ApiException(1, "Protocol error. Failed CRC32 verification.");
+            }
+        }
+
+        /// <summary>
+        /// Decodes a yEnc body line.
+        /// </summary><param name="line">The line.</param><param name="length">The length.</param><param name="partCrc">The part CRC.</param><param name="fullCrc">The full CRC.</param>
+        /// <exception cref="ApiException">ApiException</exception>
+        private void DecodeYEncBody(byte[] line, int length, Crc32 partCrc, Crc32 fullCrc) {
+            for (int i = 0; i < length; i++) {
+                if (line[i] == 61 && i + 1 >= length) {
+                    throw new ApiException(1, "Protocol error. Incomplete escape sequence.");
+                }
+                int value = (int)(line[i] == 61 ? line[i = i + 1] - 64u : line[i]);
+                try {
+                    value -= 42;
+                    OutputStream.dj(value);
+                    partCrc.p(value);
+                    if (fullCrc != null) {
+                        fullCrc.p(value);
+                    }
+                } catch (System.Exception ex) {
+                    throw new ApiException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Asynchronously decodes a yEnc body line.
+        /// </summary><param name="line">The line.</param><param name="length">The length.</param><param name="partCrc">The part CRC.</param><param name="fullCrc">The full CRC.</param>
+        /// <exception cref="ApiException">ApiException</exception>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.YEncDecodeMachine))]
+
+        private System.Threading.Tasks.Task DecodeYEncBodyAsync(byte[] line, int length, Crc32 partCrc, Crc32 fullCrc) {
+            CodecOptions.YEncDecodeMachine machine = new CodecOptions.YEncDecodeMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Data = line;
+            machine.Count = length;
+            machine.FileCrc = partCrc;
+            machine.PartCrc = fullCrc;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.YEncDecodeMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Asynchronously decodes yEnc input.
+        /// </summary>
+        /// <exception cref="ApiException">ApiException</exception>
+        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.LineReadMachine))]
+
+        internal System.Threading.Tasks.Task DecodeYEncStreamAsync() {
+            CodecOptions.LineReadMachine machine = new CodecOptions.LineReadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<CodecOptions.LineReadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+
+        /// <summary>
+        /// Decodes yEnc input.
+        /// </summary>
+        /// <exception cref="ApiException">ApiException</exception>
+        internal void DecodeYEncStream() {
+            int value;
+            int phase = 1;
+            byte[] line = new byte[4096]; // internal buffer
+            int length = 0;         // pointer
+            string text;
+            string trailer = null;
+            Crc32 partCrc = new Crc32();
+            Crc32 fullCrc = (bufferCount == 0 ? null : new Crc32());
+            while (true) {
+                try {
+                    value = Source.uA();
+                    ReportProgress();
+                } catch (System.IO.IOException ex) {
+                    throw new ApiException((System.Exception)ex);
+                }
+                if (value == -1) {
+                    trailer = StringUtil2.J(line, 0, length);
+                    break;
+                }
+                if (value != 13 && value != 10) {
+                    if (length >= line.Length) {
+                        System.Array.Resize(ref line, line.Length * 2);
+                    }
+                    line[length++] = (byte)value;
+                } else {
+                    if (length == 0) continue;
+                    text = StringUtil2.J(line, 0, length);
+                    switch (phase) {
+                        case 1:
+                            this.RequirePrefix(text, "=ybegin ");
+                            int nameIndex = text.IndexOf(" name=", System.StringComparison.Ordinal);
+                            fileName = (nameIndex == -1 ? "" : StringUtil2.md(text, nameIndex + 6));
+                            phase = text.IndexOf(" part=", System.StringComparison.Ordinal) != -1 ? 2 : 3;
+                            break;
+                        case 2:
+                            this.RequirePrefix(text, "=ypart ");
+                            phase = 3;
+                            break;
+                        case 3:
+                            if (text.StartsWith("=yend ", System.StringComparison.Ordinal)) {
+                                if (text.IndexOf(" part=", System.StringComparison.Ordinal) != -1) {
+                                    VerifyTrailerCrc(text, " pcrc32=", partCrc);
+                                }
+                                partCrc = new Crc32();
+                                trailer = text;
+                                phase = 1;
+                            } else {
+                                DecodeYEncBody(line, length, partCrc, fullCrc);
+                            }
+                            break;
+                        default:
+                            break;
+                    }
+                    length = 0;
+                }
+            }
+            switch (bufferCount) {
+                case 0:
+                    return;
+                case 1:
+                    try {
+                        this.ParseTrailerNumber(trailer, " crc32=");
+                    } catch (System.Exception) {
+                        return;
+                    }
+                    break;
+            }
+            VerifyTrailerCrc(trailer, " crc32=", fullCrc);
+        }
+
+        /// <summary>
+        /// Reports progress to the owner.
+        /// </summary><param name="value">The value.</param>
+        public void ReportProgress(int value) {
+            if (owner != null) {
+                owner.k(value);
+            }
+        }
+
+        private static char[] base64Alphabet = new char[64];
+
+        private static char[] base32Alphabet = new char[64];
+
+        private static sbyte[] base64Decode = new sbyte[128];
+
+        private static sbyte[] base32Decode = new sbyte[256];
+
+        private static int base64DecodeLength = base64Decode.Length;
+
+        private static int base32DecodeLength = base32Decode.Length;
+
+        private static char[] hexLowerChars = new char[]{
+            '0', '1', '2', '3', '4', '5', '6', '7', '8', '9',
+            'a', 'b', 'c', 'd', 'e', 'f'};
+
+        private static char[] hexUpperChars = new char[]{
+            '0', '1', '2', '3', '4', '5', '6', '7', '8', '9',
+            'A', 'B', 'C', 'D', 'E', 'F'};
+
+        private System.Threading.Tasks.Task<string> ConvertToStringAsync(CommandRequest request) => base.ReadHeaderAsync(request);
+
+        /// <summary>
+        /// Resets the owner and completes.
+        /// </summary>
+        private sealed class FinishStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
+            public CodecOptions Owner;
+
+            public FinishStateMachine() { }
+
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                try {
+                    this.Owner.Reset();
+                } catch (System.Exception ex) {
+                    State = -2;
+                    Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                Builder.SetResult();
+            }
+
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+
+        /// <summary>
+        /// Reads a header value.
+        /// </summary>
+        private sealed partial class SettingValueMachine : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int state;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string> builder;
+            public CommandRequest reader;
+            public CodecOptions owner;
+            private string result;
+            private System.Runtime.CompilerServices.TaskAwaiter<string> awaiter;
+
+            public SettingValueMachine() { }
+        }
+    }
+}

@@ -1,0 +1,508 @@
+using System;
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+namespace CloudStorage{
+internal sealed partial class CodecOptions : IConnectionSettings
+{
+    private async Task DecodeEntities()
+    {
+        int count;
+        ByteBuffer3 received = new ByteBuffer3();
+        byte[] chunk = new byte[1000];
+        // The whole stream is buffered before decoding, so an entity split across two 1000-byte
+        // chunks is still recognized.
+        while ((count = await this.j.uy(chunk)) != -1)
+        {
+            this.Lr();
+            received.C(chunk, 0, count);
+        }
+
+        string text = StringUtil2.VY(received.M());
+        TextBuilder result = new TextBuilder();
+        TextBuilder entity = new TextBuilder();
+        bool inEntity = false;
+        int index;
+        char current;
+        for (index = 0; index < text.Length; index++)
+        {
+            current = text[index];
+            if (inEntity)
+            {
+                if (current == ';')
+                {
+                    string name = entity.M();
+                    // Numeric references are parsed as decimal only, from the text after '#'. A
+                    // hex form such as "#x41" or a non-numeric body makes int.Parse throw.
+                    if (name.StartsWith("#", StringComparison.Ordinal))
+                    {
+                        int code = int.Parse(StringUtil2.md(name, 1));
+                        result.uz(pY(code));
+                    } else if (StringUtil2.my(name, "lt"))
+                    {
+                        result.uz('<');
+                    } else if (StringUtil2.my(name, "gt"))
+                    {
+                        result.uz('>');
+                    } else if (StringUtil2.my(name, "apos"))
+                    {
+                        result.uz('\'');
+                    } else if (StringUtil2.my(name, "quot"))
+                    {
+                        result.uz('"');
+                    } else if (StringUtil2.my(name, "amp"))
+                    {
+                        result.uz('&');
+                    }
+
+                    inEntity = false;
+                    entity.M(0);
+                    name = null;
+                } else
+                {
+                    entity.uz(current);
+                }
+            } else if (current == '&')
+            {
+                inEntity = true;
+            } else
+            {
+                result.uz(current);
+            }
+        }
+
+        // An entity left open at end of text is restored without its leading '&'. For example,
+        // "a&b" yields "ab".
+        if (entity.x() > 0)
+            result.uz(entity.M());
+        this.c.dj(this.awn.o(result.M()));
+    }
+
+    private async Task EncodeEntities()
+    {
+        int count;
+        ByteBuffer3 received = new ByteBuffer3();
+        byte[] chunk = new byte[1000];
+        while ((count = await this.j.uy(chunk)) != -1)
+        {
+            this.Lr();
+            received.C(chunk, 0, count);
+        }
+
+        string text = this.awn.Y(received.M());
+        if (!(text is null))
+        {
+            TextBuilder result = new TextBuilder(text.Length);
+            char current;
+            char next;
+            for (int index = 0; index < text.Length; index++)
+            {
+                current = text[index];
+                // Every char above 127 becomes a decimal numeric reference. A valid surrogate pair
+                // is combined into a single reference and both chars are consumed.
+                if (current > 127)
+                {
+                    // A char at or above 256 in the last position matches neither branch here, so
+                    // it is written to the output nowhere.
+                    if (current >= 256 && index < text.Length - 1)
+                    {
+                        if (index < text.Length - 1)
+                        {
+                            next = text[index + 1];
+                            if (char.IsSurrogatePair(current, next))
+                            {
+                                result.uz("&#" + r(current, next) + ";");
+                                index++;
+                            }
+                            else { result.uz("&#" + (int)current + ";"); }
+                        }
+                    }
+                    else { result.uz("&#" + (int)current + ";"); }
+                }
+                else if (current < 32 && (current == '\t' || current == '\n' || current == '\r'))
+                {
+                    result.uz(current);
+                }
+                else
+                {
+                    switch (current)
+                    {
+                        case '<':
+                            result.uz("&lt;");
+                            break;
+
+                        case '>':
+                            result.uz("&gt;");
+                            break;
+
+                        case '\'':
+                            result.uz("&apos;");
+                            break;
+
+                        case '"':
+                            result.uz("&quot;");
+                            break;
+
+                        case '&':
+                            result.uz("&amp;");
+                            break;
+
+                        default:
+                            result.uz(current);
+                            break;
+                    }
+                }
+            }
+
+            this.c.dj(StringUtil2.Vo(result.M()));
+        }
+    }
+
+    private async Task ReadAndConvert()
+    {
+        int count;
+        ByteBuffer3 received = new ByteBuffer3();
+        byte[] chunk = new byte[1000];
+        while ((count = await this.j.uy(chunk)) != -1)
+        {
+            this.Lr();
+            received.C(chunk, 0, count);
+        }
+
+        string text = this.awn.Y(received.M());
+        string converted;
+        if (text != null)
+        {
+            converted = CodecOptions.pS(text);
+            this.c.dj(this.awn.o(converted));
+        }
+
+        converted = null;
+    }
+
+    private async Task ReadAndDecode()
+    {
+        int count;
+        ByteBuffer3 received = new ByteBuffer3();
+        byte[] chunk = new byte[1000];
+        while ((count = await this.j.uy(chunk)) != -1)
+        {
+            this.Lr();
+            received.C(chunk, 0, count);
+        }
+
+        string text = this.awn.Y(received.M());
+        string converted;
+        if (text != null)
+        {
+            converted = CodecOptions.pi(text);
+            this.c.dj(this.awn.o(converted));
+        }
+
+        converted = null;
+    }
+
+    private async Task<string> DecodeUtf7(string input)
+    {
+        // The markers are 43 '+' to open a shifted run and 45 '-' to close it. When gxf is set,
+        // the opening marker becomes 38 '&', as in the mailbox-name variant.
+        byte[] markers = new byte[] { 43, 45 };
+        if (this.gxf)
+            markers[0] = 38;
+
+        TextBuilder decoded = new TextBuilder();
+        ByteBuffer3 encoded = new ByteBuffer3();
+        bool inBase64 = false;
+        global::ByteBuffer3 units = new global::ByteBuffer3();
+        IAuthMethod reader = this.j;
+        bool toOutput = true;
+        string result;
+        // A non-null input is decoded from its own bytes and returned as a string. With null
+        // input, the method reads from j, writes to c, and returns an empty string.
+        if (input != null)
+        {
+            toOutput = false;
+            reader = new BufferInputStream(StringUtil2.Vo(input));
+        }
+
+        int value;
+        byte current;
+        while (true)
+        {
+            if (toOutput)
+                this.Lr();
+            if ((value = reader.uA()) < 0)
+                break;
+            // Only the low seven bits of each input byte are used, so a byte at or above 128 is
+            // read as its ASCII counterpart.
+            current = (byte)(value & 0x7F);
+            if (!inBase64 && current == markers[0])
+            {
+                inBase64 = true;
+                encoded.x();
+            } else if (inBase64 && current == markers[1])
+            {
+                inBase64 = false;
+                // A marker followed at once by the closer, such as "+-" or "&-", stands for the
+                // marker character itself rather than an empty run.
+                if (encoded.H() == 0)
+                {
+                    if (toOutput)
+                        this.c.dj(markers[0]);
+                    else
+                        decoded.uz((char)(markers[0] & 0xFF));
+                } else
+                {
+                    // Base64 pads the run with 61 '=' to a multiple of four. For example, "AGE"
+                    // gets one '=' and becomes "AGE=".
+                    while (encoded.H() % 4 != 0)
+                        encoded.S(61);
+                    BufferInputStream source = new BufferInputStream(encoded.M());
+                    units.p();
+                    await this.AA(source, units, false);
+                    byte[] bytes = units.r();
+                    TextBuilder text = new TextBuilder();
+                    int index = 0;
+                    // The decoded bytes are big-endian UTF-16 units, so each pair makes one char.
+                    // With an odd byte count, the last index + 1 is past the end of the array.
+                    for (; index < bytes.Length; index += 2)
+                        text.uz((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
+                    if (toOutput)
+                        this.c.dj(StringUtil2.Vo(text.M()));
+                    else
+                        decoded.uz(text.M());
+                    source = null;
+                    bytes = null;
+                    text = null;
+                }
+            } else
+            {
+                if (!inBase64)
+                {
+                    if (toOutput)
+                        this.c.dj(current);
+                    else
+                        decoded.uz((char)(current & 0xFF));
+                } else
+                {
+                    // The mailbox variant writes 44 ',' in place of 47 '/' inside a run. It is
+                    // mapped back before base64 decoding.
+                    if (this.gxf && current == 44)
+                        current = 47;
+                    encoded.S(current);
+                }
+            }
+        }
+
+        result = decoded.M();
+        decoded = null;
+        encoded = null;
+        markers = null;
+        units = null;
+        reader = null;
+        return result;
+    }
+
+    private async Task<string> EncodeUtf7(string input)
+    {
+        string text;
+        ByteBuffer3 received = new ByteBuffer3();
+        ByteBuffer3 result = new ByteBuffer3();
+        bool toOutput;
+        byte[] chunk;
+        if (input != null)
+        {
+            text = input;
+            toOutput = false;
+        } else
+        {
+            chunk = new byte[1000];
+            int count;
+            while ((count = await this.j.uy(chunk)) != -1)
+            {
+                this.Lr();
+                received.C(chunk, 0, count);
+            }
+
+            text = this.awn.Y(received.M());
+            toOutput = true;
+            chunk = null;
+        }
+
+        if (text is null)
+        {
+            return result.K();
+        }
+
+        byte[] markers = new byte[] { 43, 45 };
+        if (this.gxf)
+            markers[0] = 38;
+        byte[] pair = new byte[2];
+        ByteBuffer3 pending = new ByteBuffer3();
+        for (int index = 0; index < text.Length; index++)
+        {
+            // Each char is split into its high and low bytes. Any char with a non-zero high byte
+            // is always queued for a shifted run.
+            pair[0] = (byte)(text[index] >> 8);
+            pair[1] = (byte)text[index];
+            if (pair[0] != 0)
+            {
+                pending.J(pair);
+                continue;
+            }
+
+            // A literal marker character is emitted as the marker pair, "+-" or "&-", after any
+            // queued run is flushed first.
+            if (pair[1] == markers[0])
+            {
+                if (toOutput)
+                {
+                    IAuthMethod sink = this.c;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    sink.dj(run);
+                    sink = null;
+                    run = null;
+                    this.c.dj(markers);
+                } else
+                {
+                    ByteBuffer3 target = result;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    target.J(run);
+                    target = null;
+                    run = null;
+                    result.J(markers);
+                }
+            } else if (this.gxf)
+            {
+                if (pair[1] >= 32 && pair[1] <= 126)
+                {
+                    if (toOutput)
+                    {
+                        IAuthMethod sink = this.c;
+                        byte[] run = await this.EncodeShiftedRun(pending, markers);
+                        sink.dj(run);
+                        sink = null;
+                        run = null;
+                        this.c.dj(pair[1]);
+                    } else
+                    {
+                        ByteBuffer3 target = result;
+                        byte[] run = await this.EncodeShiftedRun(pending, markers);
+                        target.J(run);
+                        target = null;
+                        run = null;
+                        result.S(pair[1]);
+                    }
+                } else
+                {
+                    pending.J(pair);
+                }
+            } else if ((pair[1] >= 39 && pair[1] <= 41) || (pair[1] >= 44 && pair[1] <= 58) ||
+                       pair[1] == '?' || (pair[1] >= 'A' && pair[1] <= 'Z') || (pair[1] >= 'a' && pair[1] <= 'z'))
+            {
+                if (toOutput)
+                {
+                    IAuthMethod sink = this.c;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    sink.dj(run);
+                    sink = null;
+                    run = null;
+                    this.c.dj(pair[1]);
+                } else
+                {
+                    ByteBuffer3 target = result;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    target.J(run);
+                    target = null;
+                    run = null;
+                    result.S(pair[1]);
+                }
+            } else if (pair[1] == ' ' || pair[1] == '\t' || pair[1] == '\r' || pair[1] == '\n')
+            {
+                if (toOutput)
+                {
+                    IAuthMethod sink = this.c;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    sink.dj(run);
+                    sink = null;
+                    run = null;
+                    this.c.dj(pair[1]);
+                } else
+                {
+                    ByteBuffer3 target = result;
+                    byte[] run = await this.EncodeShiftedRun(pending, markers);
+                    target.J(run);
+                    target = null;
+                    run = null;
+                    result.S(pair[1]);
+                }
+            } else
+            {
+                pending.J(pair);
+            }
+        }
+
+        // The run still pending at the end of the text must be flushed, or trailing non-direct
+        // chars would be lost.
+        if (toOutput)
+        {
+            IAuthMethod sink = this.c;
+            byte[] run = await this.EncodeShiftedRun(pending, markers);
+            sink.dj(run);
+            sink = null;
+            run = null;
+        } else
+        {
+            ByteBuffer3 target = result;
+            byte[] run = await this.EncodeShiftedRun(pending, markers);
+            target.J(run);
+            target = null;
+            run = null;
+        }
+
+        string encodedText = result.K();
+
+        received = null;
+        result = null;
+        text = null;
+        chunk = null;
+        markers = null;
+        pair = null;
+        pending = null;
+        return encodedText;
+    }
+
+    /// <summary>
+    /// This wraps the queued UTF-16 bytes as marker, base64, closer, then clears pending so the
+    /// next run starts empty. An empty or null pending gives CharsetHolder.awa.
+    /// </summary>
+    private async Task<byte[]> EncodeShiftedRun(ByteBuffer3 pending, byte[] markers)
+    {
+        if (!(pending is null) && pending.H() > 0)
+        {
+            BufferInputStream source = new BufferInputStream(pending.M());
+            global::ByteBuffer3 encoded = new global::ByteBuffer3();
+            encoded.dj(markers[0]);
+            await this.l(source, encoded, false, false, false);
+            encoded.dj(markers[1]);
+            byte[] bytes = encoded.r();
+            if (this.gxf)
+            {
+                int index;
+                for (index = 0; index < bytes.Length; index++)
+                {
+                    // The mailbox variant replaces 47 '/' in the base64 output with 44 ','. It
+                    // runs over the whole array, but neither marker byte is 47.
+                    if (bytes[index] == 47)
+                        bytes[index] = 44;
+                }
+            }
+
+            pending.x();
+            return bytes;
+        }
+
+        return CharsetHolder.awa;
+    }
+}
+}

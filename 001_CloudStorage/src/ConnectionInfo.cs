@@ -1,0 +1,89 @@
+using System;
+using CloudStorage;
+
+namespace CloudStorage
+{
+    /// <summary>
+    /// Each setting lives in its own TextBuffer, created once per instance and reused across Reset
+    /// calls.
+    /// </summary>
+    internal sealed class ConnectionInfo
+    {
+        private TextBuffer password = new TextBuffer();
+        private TextBuffer server = new TextBuffer();
+        private TextBuffer database = new TextBuffer();
+        private TextBuffer user = new TextBuffer();
+
+        public ConnectionInfo()
+        {
+            this.Reset();
+        }
+
+        public ConnectionInfo(string serverName, string databaseName, string userName, string userPassword)
+        {
+            // Reset runs first so every field starts from the same state the parameterless
+            // constructor gives before the four values are applied.
+            this.Reset();
+            this.SetServer(serverName);
+            this.SetDatabase(databaseName);
+            this.SetUser(userName);
+            this.SetPassword(userPassword);
+        }
+
+        public void Reset()
+        {
+            this.password.n();
+            this.server.n();
+            this.database.n();
+            this.user.n();
+        }
+
+        public string GetPassword()
+        {
+            return this.password.M();
+        }
+
+        public void SetPassword(string value)
+        {
+            this.password.I(value);
+        }
+
+        public string GetServer()
+        {
+            return this.server.M();
+        }
+
+        public void SetServer(string value)
+        {
+            this.server.I(value);
+        }
+
+        public string GetDatabase()
+        {
+            return this.database.M();
+        }
+
+        public void SetDatabase(string value)
+        {
+            this.database.I(value);
+        }
+
+        public string GetUser()
+        {
+            return this.user.M();
+        }
+
+        public void SetUser(string value)
+        {
+            this.user.I(value);
+        }
+
+        public Object Clone()
+        {
+            // MemberwiseClone copies only the field references, so the clone and this instance
+            // share the same four TextBuffer objects, and a Set or Reset on either one is seen by
+            // both.
+            return this.MemberwiseClone();
+        }
+    }
+}

@@ -1,0 +1,232 @@
+using System;
+using nsoftware.async;
+using nsoftware.CloudStorage;
+using System.Threading.Tasks;
+
+
+#pragma warning disable CS1998
+
+namespace CloudStorage {
+internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder, ICloudClient
+  {
+    /// <summary>
+    /// Builds the request for one page of the listing named by chunkSize: 0 is changes since the
+    /// last sync, 1 is a folder's children, 2 is a search, 3 is items shared with the user.
+    /// </summary>
+    private async Task PagedDeltaSyncMachine(int chunkSize, string searchText)
+    {
+      TextBuffer2 buffer;
+      bool flagA;
+      int indexA;
+      int indexB;
+      bool flagB;
+      bool flagC;
+      bool flagD;
+      bool flagE;
+
+      buffer = new TextBuffer2();
+      flagA = true;
+      indexA = chunkSize;
+      switch(indexA)
+      {
+        case 0:
+          // A "latest" value is sent as the token query parameter and then cleared, so it is sent
+          // once.
+          if(enx.ev("latest"))
+          {
+            jR("token", "latest");
+            enx.D();
+          }
+          // A stored next link takes precedence over a stored delta link; only with neither is a
+          // fresh delta URL built.
+          if(enx.W() > 0)
+          {
+            buffer.S(enx.K());
+          }
+          else if(eog.W() > 0)
+          {
+            buffer.S(eog.K());
+          }
+          else
+          {
+            H("delta", "", "", buffer);
+            // flagA stays true only when a stored continuation link is reused; it is false for a
+            // freshly built first request.
+            flagA = false;
+          }
+          break;
+        case 1:
+          if(N.W() > 0)
+          {
+            buffer.S(N.K());
+          }
+          else
+          {
+            X("children", "", buffer);
+            flagA = false;
+          }
+          break;
+        case 3:
+          if(N.W() > 0)
+          {
+            buffer.S(N.K());
+          }
+          else
+          {
+            if(eor.W() > 0)
+            {
+              buffer.I("/users/%s/drive/sharedWithMe", ((object)eor.K()));
+            }
+            else
+            { buffer.S("/me/drive/sharedWithMe"); }
+            flagA = false;
+          }
+          break;
+        case 2:
+          if(eom.W() > 0)
+          {
+            buffer.S(eom.K());
+          }
+          else
+          {
+            X("search", "", buffer);
+            buffer.v("(q='");
+            buffer.eO(searchText);
+            buffer.v("')");
+            flagA = false;
+          }
+          break;
+      }
+
+      // $top is added only to a freshly built request, because a reused continuation link is sent
+      // as it is.
+      if(!flagA && (eof > 0))
+      { jI("$top", eof); }
+
+      eox = s = flagA;
+
+      await T(buffer.K(), 1, "");
+
+      // When iby is set, the same kind of listing was requested last time, and a stored link is
+      // reused, ds() is skipped.
+      if(((iby && (eoy == chunkSize)) && flagA))
+      {}
+      else
+      { ds(); }
+
+      await jz();
+
+
+      indexB = chunkSize;
+      switch(indexB)
+      {
+        case 0:
+          flagB = await l("/json/@odata.nextLink");
+
+          // An empty string is stored when the response has no next link, so the next call builds
+          // a fresh request.
+          U((flagB ? ((ClientBase)this).I() : ""));
+
+          flagC = await l("/json/@odata.deltaLink");
+
+          g((flagC ? ((ClientBase)this).I() : ""));
+
+          break;
+        case 1:
+          flagD = await l("/json/@odata.nextLink");
+
+          cf((flagD ? ((ClientBase)this).I() : ""));
+
+          break;
+        case 2:
+          flagE = await l("/json/@odata.nextLink");
+
+          cU((flagE ? ((ClientBase)this).I() : ""));
+
+          break;
+      }
+
+      // Records the listing kind so that the next call can tell whether it continues the same
+      // listing.
+      eoy = chunkSize;
+    }
+
+    private async Task ItemListLoader()
+    {
+      TextBuffer2 requestBuilder;
+      int count;
+      int index;
+      DriveItemSink item;
+
+      requestBuilder = new TextBuffer2();
+      v("/json/value");
+      count = ((ClientBase)this).C();
+      // Elements are addressed with 1-based indexes, from 1 through the count read from
+      // /json/value.
+      for(index = 1;index<=count;index++)
+      {
+        item = new DriveItemSink();
+        requestBuilder.I("/json/value/[%d]", ((object)index));
+        await R(requestBuilder.K(), item);
+        Gf(item);
+        u(item.W(), item.x(), item.D(), item.n(), item.I(), item.b());
+        item = null;
+      }
+    }
+
+    private async Task ItemPropertiesReader(string itemId, DriveItemSink target)
+    {
+      if(await t(itemId, "/quota/deleted"))
+      { target.x(Z()); }
+      if(await t(itemId, "/description"))
+      { target.I(((ClientBase)this).I()); }
+      if(await t(itemId, "/id"))
+      { target.M(((ClientBase)this).I()); }
+      if(await t(itemId, "/name"))
+      { target.H(((ClientBase)this).I()); }
+      if(await t(itemId, "/owner/user/id"))
+      { target.C(((ClientBase)this).I()); }
+      if(await t(itemId, "/owner/user/displayName"))
+      { target.K(((ClientBase)this).I()); }
+      // Group owner values are written to the same fields as user owner values, so when both are
+      // present the group values are kept.
+      if(await t(itemId, "/owner/group/id"))
+      { target.C(((ClientBase)this).I()); }
+      if(await t(itemId, "/owner/group/displayName"))
+      { target.K(((ClientBase)this).I()); }
+      if(await t(itemId, "/quota/remaining"))
+      { target.a(Z()); }
+      if(await t(itemId, "/quota/state"))
+      { target.p(cI(((ClientBase)this).I())); }
+      if(await t(itemId, "/quota/total"))
+      { target.T(Z()); }
+      if(await t(itemId, "/driveType"))
+      { target.n(cO(((ClientBase)this).I())); }
+      if(await t(itemId, "/quota/used"))
+      { target.S(Z()); }
+    }
+
+
+    private async Task RemoteItemListLoader()
+    {
+      TextBuffer2 requestBuilder;
+      int count;
+      int index;
+      ItemSink item;
+
+      requestBuilder = new TextBuffer2();
+      v("/json/value");
+      count = ((ClientBase)this).C();
+      for(index = 1;index<=count;index++)
+      {
+        item = new ItemSink();
+        // When eoe is set, the item data is read from the element's remoteItem object.
+        requestBuilder.I((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
+        await q(requestBuilder.K(), item);
+        Gm(item);
+        FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());
+        item = null;
+      }
+    }
+  }
+}

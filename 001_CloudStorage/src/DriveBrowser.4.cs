@@ -1,0 +1,220 @@
+using System.Threading.Tasks;
+#pragma warning disable
+
+#nullable disable warnings
+
+namespace CloudStorage {
+    partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolder, ICloudClient {
+
+        /// <summary>
+        /// Routes one item's content upload: empty content goes in a single request, otherwise
+        /// through a new upload session or by resuming an existing one.
+        /// </summary>
+        async Task ContentReader(ItemSink Item, bool IsNewUpload) {
+            // Resuming from a nonzero StartByte is only possible when a resume URL is already
+            // held; otherwise error 609 is thrown before any I/O.
+            if (AutoCloseFlag && StartByte > 0 && eol.W() == 0)
+                throw new ApiException(609, "ResumeURL must be set before attempting to resume an upload.");
+            ValidateLocalFileReadable();
+            TextBuffer2 tempFile = new TextBuffer2();
+            bool hasUploaded = false;
+            long byteCount = GetUploadSize(eok);
+            // Nothing is sent when pf() is nonzero, or when the content is empty and this is not a
+            // new upload.
+            if (Item.pf() == 0 && (byteCount != 0 || IsNewUpload)) {
+                // Encrypted content is written to a temporary file first, so the size sent must be
+                // re-read from that file rather than taken from the source.
+                if ((byteCount > 0 || UploadStream != null) && IsEncryptionConfigured()) {
+                    GenerateTempPath(tempFile);
+                    await ProcessFileAsync(tempFile.K(), true, eok, UploadStream);
+                    hasUploaded = true;
+                    byteCount = GetFileSize(tempFile.K());
+                }
+                TextBuffer2 contentType = new TextBuffer2();
+                TextBuffer2 metadataBuffer = new TextBuffer2();
+                // The content type, extra headers and chunk index are saved here and restored in
+                // the finally block, so a failed upload leaves the client's settings unchanged.
+                int chunkIndex = tX();
+                try {
+                    contentType.S(eV());
+                    metadataBuffer.S(tC());
+                    ClearLogs();
+                    LogRequestResponse = true;
+                    // Zero-byte content is sent directly to the item's content path, with no
+                    // upload session.
+                    if (byteCount == 0) {
+                        TextBuffer2 contentBuffer = new TextBuffer2();
+                        X("content", Item.pp(), contentBuffer);
+                        Ij();
+                        AddHeader("@microsoft.graph.conflictBehavior", Z.K());
+                        LX("application/octet-stream");
+                        try {
+                            BeginNestedProgress(0);
+                            await SendCommandAsync(contentBuffer.K(), 5, "");
+                        } finally {
+                            EndProgress();
+                        }
+                    }
+                    else if (!AutoCloseFlag || StartByte <= 0) {
+                        await l(Item, IsNewUpload);
+                        LX("application/octet-stream");
+                        if (AutoCloseFlag) {
+                            iS(0);
+                            await TransferFileAsync(byteCount, eok, tempFile.K());
+                        }
+                        else
+                            await U(byteCount, tempFile.K());
+                    }
+                    else {
+                        LX("application/octet-stream");
+                        iS(0);
+                        await TransferFileAsync(byteCount, eok, tempFile.K());
+                    }
+                }
+                finally {
+                    // The temporary file is removed only when this call created it.
+                    if (hasUploaded)
+                        DeleteFileQuietly(tempFile.K());
+                    LX(contentType.K());
+                    ih(metadataBuffer.K());
+                    iS(chunkIndex);
+                    LogRequestResponse = false;
+                    ResetRequestState();
+                }
+            }
+        }
+
+        async Task MetadataUpdater(ItemSink Item) {
+            TextBuffer2 responseBuffer = new TextBuffer2();
+            TextBuffer2 headerBuffer = new TextBuffer2();
+            TextBuffer2 nameBuffer = new TextBuffer2();
+            TextBuffer2 pathBuffer = new TextBuffer2();
+            nameBuffer.S(tC());
+            headerBuffer.S(tC());
+            // A CRLF is appended so the If-Match line starts on its own header line.
+            if (headerBuffer.W() > 0 && !headerBuffer.ee("\r\n"))
+               headerBuffer.v("\r\n");
+            // The If-Match header is added only when the item carries a non-empty value for it.
+            if (((CharsetHolder)this).W(Item.K()) > 0)
+                headerBuffer.M("If-Match: %s\r\n", new object[] { Item.K() });
+            H("", Item.g(), Item.pd(), responseBuffer);
+            Ij();
+            ((ClientBase)this).K();
+            await dud.Lq();
+
+            await dud.J("@microsoft.graph.conflictBehavior", Z.K(), 2);
+            await dud.J("name", Item.pp(), 2);
+            await ((ClientBase)this).f("description", Item.I(), 2);
+            pathBuffer.S(Item.pC());
+            await cR(pathBuffer);
+            // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
+            // "/drive/root:" path reference.
+            if (pathBuffer.W() > 0) {
+                await dud.W("parentReference");
+                await dud.Lq();
+
+                await dud.J("id", pathBuffer.K(), 2);
+                await dud.LE();
+                
+            }
+            else if (((CharsetHolder)this).W(Item.pq()) > 0) {
+                pathBuffer.S("/drive/root:");
+                pathBuffer.v(Item.pq());
+                await dud.W("parentReference");
+                await dud.Lq();
+                await dud.J("path", pathBuffer.K(), 2);
+                await dud.LE();
+
+            }
+            // fileSystemInfo is written only when a created or modified timestamp was supplied.
+            if (eoo.W() > 0 || eop.W() > 0) {
+                await dud.W("fileSystemInfo");
+                await dud.Lq();
+
+                await ((ClientBase)this).f("createdDateTime", eoo.K(), 2);
+                await ((ClientBase)this).f("lastModifiedDateTime", eop.K(), 2);
+                await dud.LE();
+
+            }
+            await dud.LE();
+            try {
+                ih(headerBuffer.K());
+                await SendCommandAsync(responseBuffer.K(), 7, dud.r());
+            }
+            finally {
+                // The previous extra headers are restored even if the request throws.
+                ih(nameBuffer.K());
+            }
+            // The item's timestamps are updated only after the request succeeds.
+            if (eoo.W() > 0)
+                Item.b(eoo.K());
+            if (eop.W() > 0)
+                Item.T(eop.K());
+        }
+
+        async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {
+            q(0, ChunkStart - 1, ChunkStart);
+            bool isFinal = await CanSkipUploadAsync(SessionUrl);
+            // The range request is skipped only when CanSkipUploadAsync returns true and eok holds
+            // no bytes.
+            if (!isFinal || eok.r() != 0) {
+                try {
+                    BeginNestedProgress(ChunkStart);
+                    eow = eox = eov = true;
+                    if (isFinal)
+                        await SendChunkAsync(eol.K(), 5, eok.b(), eok.r(), true);
+                    else
+                        await SendCommandAsync(eol.K(), 5, "");
+                }
+                finally {
+                    EndProgress();
+                }
+            }
+        }
+
+        async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
+            eow = eox = eov = true;
+            q(StartByte, StartByte + Chunk.r() - 1, TargetOffset);
+            await SendChunkAsync(eol.K(), 5, Chunk.b(), Chunk.r(), true);
+            // StartByte advances only after the chunk has been sent, so a failed send leaves the
+            // resume point unchanged.
+            StartByte = TargetOffset;
+            TextBuffer2 responseBuffer = new TextBuffer2();
+            responseBuffer.S(te());
+            if (responseBuffer.eJ("202"))
+                Ix();
+        }
+
+        async Task ContentWriter(string Path, int Attempts, byte[] Data, int Length, bool UseFallback) {
+            // A negative Length means the whole Data array is sent.
+            if (Length < 0)
+                Length = Data.Length;
+            if (eou.x() && !eow && enw.W() == 0) {
+                if (eou.I())
+                    await eou.v(false);
+                ce(eou.M());
+            }
+            TextBuffer2 headerBuffer = new TextBuffer2();
+            TextBuffer2 extraBuffer = new TextBuffer2();
+            try {
+                if (eow) {
+                    extraBuffer.S(IR());
+                    ce("");
+                }
+                i(Path, headerBuffer);
+                LW(headerBuffer.K());
+                x(Data, 0, Length);
+                await SendWithRetryAsync(Attempts, UseFallback);
+            }
+            finally {
+                // The value saved above is put back only if one was saved.
+                if (extraBuffer.W() > 0)
+                    ce(extraBuffer.K());
+                if (!LogRequestResponse)
+                    ClearLogs();
+                LogTransfer();
+                ResetRequestState();
+            }
+        }
+    }
+}

@@ -1,0 +1,753 @@
+namespace CloudStorage {
+    internal partial class DriveClient : ClientBase, IDriveFileOperations, ICertificateHolder, ICloudClient {
+        private System.Threading.Tasks.Task InitializeAsync() {
+            DriveClient.InitializeState machine;
+            machine = new DriveClient.InitializeState();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<DriveClient.InitializeState>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task UpdateItemAsync(string fileId, UploadRequest target) {
+            DriveClient.FileMetadataFetcher machine;
+            machine = new DriveClient.FileMetadataFetcher();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.FileId = fileId;
+            machine.Target = target;
+            machine.State = -1;
+            machine.Builder.Start<DriveClient.FileMetadataFetcher>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task SetFlagAsync(bool isSharedDrive) {
+            DriveClient.FileListFetcher machine;
+            machine = new DriveClient.FileListFetcher();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.IsSharedDrive = isSharedDrive;
+            machine.State = -1;
+            machine.Builder.Start<DriveClient.FileListFetcher>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task RetrieveItemAsync(string fileId, UploadRequest record) {
+            DriveClient.FileMetadataMachine machine;
+            machine = new DriveClient.FileMetadataMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.FileId = fileId;
+            machine.Record = record;
+            machine.State = -1;
+            machine.Builder.Start<DriveClient.FileMetadataMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task FlushAsync() {
+            DriveClient.FlushState machine;
+            machine = new DriveClient.FlushState();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.FlushState>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task AddPermissionAsync(string fileId, ChunkStatus listener) {
+            DriveClient.CapabilitiesLoader machine;
+            machine = new DriveClient.CapabilitiesLoader();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.service = this;
+            machine.fileId = fileId;
+            machine.listener = listener;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.CapabilitiesLoader>(ref machine);
+            return machine.builder.Task;
+        }
+        private int ResolveResumeStatus() {
+            TextBuffer2 range;
+            range = new TextBuffer2();
+            TextBuffer2 status;
+            status = new TextBuffer2();
+            status.S(te());
+            if (status.ed("308") > 0) {
+                range.S(cW("Range"));
+                if (range.W() > 0) {
+                    int dash = range.ed("-");
+                    if (dash > 0) {
+                        range.C(dash + 1);
+                        base.o = range.a() + 1L;
+                        return 0;
+                    }
+                }
+            }
+            return 600;
+        }
+        private System.Threading.Tasks.Task UploadChunkAsync(long fileSize, string mimeType, string parentId) {
+            DriveClient.UploadSessionCreator machine;
+            machine = new DriveClient.UploadSessionCreator();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.service = this;
+            machine.fileSize = fileSize;
+            machine.mimeType = mimeType;
+            machine.parentId = parentId;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.UploadSessionCreator>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task SaveResourceAsync(string folderId, string title, UploadRequest pendingRequest, bool isUpload) {
+            DriveClient.UploadRequestState machine;
+            machine = new DriveClient.UploadRequestState();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.service = this;
+            machine.folderId = folderId;
+            machine.title = title;
+            machine.pendingRequest = pendingRequest;
+            machine.isUpload = isUpload;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.UploadRequestState>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task MoveToTrashAsync(string fileId, bool trashedFlag) {
+            DriveClient.MoveToTrashState machine;
+            machine = new DriveClient.MoveToTrashState();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.fileId = fileId;
+            machine.trashedFlag = trashedFlag;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.MoveToTrashState>(ref machine);
+            return machine.builder.Task;
+        }
+        private void ResolveExportMimeType(TextBuffer2 mimeType, TextBuffer2 extension) {
+            TextBuffer2 format;
+            format = new TextBuffer2();
+            if (mimeType.Z("application/vnd.google-apps.document")) {
+                format.S(docsExportFormat.K());
+                if (format.eM('.') == 0) {
+                    format.C(1);
+                }
+                int comma = format.eM(',');
+                if (comma != -1) {
+                    mimeType.S(format.ek(comma + 1));
+                    format.n(0, comma);
+                } else {
+                    if (p(format.K(), "docx") == 0) {
+                        mimeType.S("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
+                    } else if (p(format.K(), "epub") == 0) {
+                        mimeType.S("application/epub+zip");
+                    } else if (p(format.K(), "htm") == 0 || p(format.K(), "html") == 0) {
+                        mimeType.S("text/html");
+                    } else if (p(format.K(), "odt") == 0) {
+                        mimeType.S("application/vnd.oasis.opendocument.text");
+                    } else if (p(format.K(), "pdf") == 0) {
+                        mimeType.S("application/pdf");
+                    } else if (p(format.K(), "rtf") == 0) {
+                        mimeType.S("application/rtf");
+                    } else if (p(format.K(), "txt") == 0) {
+                        mimeType.S("text/plain");
+                    } else if (p(format.K(), "zip") == 0) {
+                        mimeType.S("application/zip");
+                    } else {
+                        throw new ApiException(202, "Invalid value set for DocsExportFormat setting.");
+                    }
+                }
+            } else if (mimeType.Z("application/vnd.google-apps.drawing")) {
+                format.S(drawingsExportFormat.K());
+                if (format.eM('.') == 0) {
+                    format.C(1);
+                }
+                int comma = format.eM(',');
+                if (comma != -1) {
+                    mimeType.S(format.ek(comma + 1));
+                    format.n(0, comma);
+                } else {
+                    if (p(format.K(), "jpg") == 0 || p(format.K(), "jpeg") == 0) {
+                        mimeType.S("image/jpeg");
+                    } else if (p(format.K(), "pdf") == 0) {
+                        mimeType.S("application/pdf");
+                    } else if (p(format.K(), "png") == 0) {
+                        mimeType.S("image/png");
+                    } else if (p(format.K(), "svg") == 0) {
+                        mimeType.S("");
+                    } else {
+                        throw new ApiException(202, "Invalid value set for DrawingsExportFormat setting.");
+                    }
+                }
+            } else if (mimeType.Z("application/vnd.google-apps.form")) {
+                mimeType.S("application/zip");
+                format.S("zip");
+            } else if (mimeType.Z("application/vnd.google-apps.script")) {
+                mimeType.S("application/vnd.google-apps.script+json");
+                format.S("json");
+            } else if (mimeType.Z("application/vnd.google-apps.spreadsheet")) {
+                format.S(sheetsExportFormat.K());
+                if (format.eM('.') == 0) {
+                    format.C(1);
+                }
+                int comma = format.eM(',');
+                if (comma != -1) {
+                    mimeType.S(format.ek(comma + 1));
+                    format.n(0, comma);
+                } else {
+                    if (p(format.K(), "csv") == 0) {
+                        mimeType.S("text/csv");
+                    } else if (p(format.K(), "ods") == 0) {
+                        mimeType.S("application/vnd.oasis.opendocument.spreadsheet");
+                    } else if (p(format.K(), "pdf") == 0) {
+                        mimeType.S("application/pdf");
+                    } else if (p(format.K(), "tsv") == 0) {
+                        mimeType.S("text/tab-separated-values");
+                    } else if (p(format.K(), "xlsx") == 0) {
+                        mimeType.S("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet");
+                    } else if (p(format.K(), "zip") == 0) {
+                        mimeType.S("application/zip");
+                    } else {
+                        throw new ApiException(202, "Invalid value set for SheetsExportFormat setting.");
+                    }
+                }
+            } else if (mimeType.Z("application/vnd.google-apps.presentation")) {
+                format.S(presentationExtension.K());
+                if (format.eM('.') == 0) {
+                    format.C(1);
+                }
+                int comma = format.eM(',');
+                if (comma != -1) {
+                    mimeType.S(format.ek(comma + 1));
+                    format.n(0, comma);
+                } else {
+                    if (p(format.K(), "odp") == 0) {
+                        mimeType.S("application/vnd.oasis.opendocument.presentation");
+                    } else if (p(format.K(), "pdf") == 0) {
+                        mimeType.S("application/pdf");
+                    } else if (p(format.K(), "pptx") == 0) {
+                        mimeType.S("application/vnd.openxmlformats-officedocument.presentationml.presentation");
+                    } else if (p(format.K(), "txt") == 0) {
+                        mimeType.S("text/plain");
+                    } else {
+                        throw new ApiException(202, "Invalid value set for SlidesExportFormat setting.");
+                    }
+                }
+            } else {
+                mimeType.D();
+                extension.D();
+            }
+            if (format.W() > 0) {
+                extension.S(".");
+                extension.v(format.K());
+            }
+        }
+        private System.Threading.Tasks.Task DownloadChunkAsync(long fileSize, string filePath) {
+            DriveClient.DownloadChunkState machine;
+            machine = new DriveClient.DownloadChunkState();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.fileSize = fileSize;
+            machine.filePath = filePath;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.DownloadChunkState>(ref machine);
+            return machine.builder.Task;
+        }
+        protected internal override System.Threading.Tasks.Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
+            DriveClient.ChunkUploadStateMachine machine;
+            machine = new DriveClient.ChunkUploadStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.chunk = chunk;
+            machine.rangeEnd = rangeEnd;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.ChunkUploadStateMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private void WriteContentRangeHeader(long contentLength, long rangeStart, long rangeEnd, long totalLength) {
+            TextBuffer2 header;
+            header = new TextBuffer2();
+            header.S("Content-Length: ");
+            header.J(contentLength);
+            header.v("\r\nContent-Range: bytes ");
+            header.J(rangeStart);
+            header.r('-');
+            header.J(rangeEnd);
+            header.r('/');
+            header.J(totalLength);
+            header.v("\r\n");
+            ih(header.K());
+        }
+        private void MergeQueryParameters() {
+            TextBuffer2 query;
+            query = new TextBuffer2();
+            int queryIndex;
+            int index = icp.Count - 1;
+            QueryParam param;
+            while (!(index < 0)) {
+                param = (QueryParam)icp[index];
+                if (((CharsetHolder)this).C(param.x(), "q") == 0) {
+                    if (query.W() > 0) {
+                        query.v(" and ");
+                    }
+                    query.r('(');
+                    query.v(param.I());
+                    query.r(')');
+                    icp.a(index);
+                }
+                index--;
+            }
+            queryIndex = -1;
+            if (query.W() > 0) {
+                queryIndex = icp.Count;
+                SetQueryParameter("q", query.K());
+            }
+            int extraIndex = 0;
+            while (extraIndex < queryParameters.Count) {
+                QueryParam extra = (QueryParam)queryParameters[extraIndex];
+                bool isQuery = ((CharsetHolder)this).C(extra.x(), "q") == 0;
+                if (isQuery && !(queryIndex < 0)) {
+                    if (this.W(extra.I()) > 0) {
+                        QueryParam existing = (QueryParam)icp[queryIndex];
+                        TextBuffer2 combined;
+                        combined = new TextBuffer2();
+                        combined.r('(');
+                        combined.v(existing.I());
+                        combined.v(") and (");
+                        combined.v(extra.I());
+                        combined.r(')');
+                        existing.e(combined.K());
+                    }
+                } else {
+                    if (isQuery) {
+                        queryIndex = icp.Count;
+                    }
+                    SetQueryParameter(extra.x(), extra.I());
+                }
+                extraIndex++;
+            }
+        }
+        private void AppendPathAndQuery(string path, TextBuffer2 url) {
+            if (!isCancelled) {
+                url.S(baseUrl.K());
+                if (url.ee("/")) {
+                    url.n(0, url.W() - 1);
+                }
+            } else {
+                url.D();
+            }
+            url.v(path);
+            url.I();
+            MergeQueryParameters();
+            int questionMark = url.eM('?');
+            if (questionMark > -1) {
+                StringList2 pairs;
+                pairs = new StringList2();
+                AddFieldsQuery(url.ek(questionMark + 1), "&", pairs);
+                url.n(0, questionMark);
+                TextBuffer2 pair;
+                pair = new TextBuffer2();
+                TextBuffer2 value;
+                value = new TextBuffer2();
+                for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
+                    pair.S(pairs.U(pairIndex));
+                    int equals = pair.eM('=');
+                    if (equals < 0 || !(equals < pair.W() - 1)) {
+                        value.D();
+                    } else if (equals > 0) {
+                        value.S(pair.ek(equals + 1));
+                        pair.n(0, equals);
+                    } else {
+                        continue;
+                    }
+                    SetQueryParameter(pair.K(), value.K());
+                }
+            }
+            int paramIndex = 0;
+            while (paramIndex < icp.Count) {
+                QueryParam param = (QueryParam)icp[paramIndex];
+                url.r(paramIndex > 0 ? '&' : '?');
+                url.eO(param.x());
+                url.r('=');
+                url.eO(param.I());
+                paramIndex++;
+            }
+        }
+        protected internal override System.Threading.Tasks.Task WriteBytesAsync(string boundary, int chunkLength, byte[] buffer, int bufferCount, bool useAltHeader) {
+            DriveClient.ContentWriteStateMachine machine;
+            machine = new DriveClient.ContentWriteStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.boundary = boundary;
+            machine.chunkLength = chunkLength;
+            machine.buffer = buffer;
+            machine.bufferCount = bufferCount;
+            machine.useAltHeader = useAltHeader;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.ContentWriteStateMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        protected internal override void ResetState() {
+            if (!this.isDirty) {
+                isCancelled = false;
+                base.ResetState();
+            }
+        }
+        protected internal override System.Threading.Tasks.Task ExecuteRequestAsync(TextBuffer2 request) {
+            DriveClient.ErrorResponseStateMachine machine;
+            machine = new DriveClient.ErrorResponseStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.requestBuilder = request;
+            machine.state = -1;
+            machine.builder.Start<DriveClient.ErrorResponseStateMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        public void FireChangeList(string changeId, string resourceId, bool removed, string changeTime, int changeType) {
+            if (eventSink != null) {
+                eventSink.FireChangeList(changeId, resourceId, removed, changeTime, changeType);
+            }
+        }
+        public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] interrupt) {
+            if (eventSink != null) {
+                eventSink.FireFragmentComplete(fragment, fragmentCount, interrupt);
+            }
+        }
+        public void FirePermissionList(string permissionId, int role, int permissionType, string email, string domain, bool deleted) {
+            if (eventSink != null) {
+                eventSink.FirePermissionList(permissionId, role, permissionType, email, domain, deleted);
+            }
+        }
+        public void FireResourceList(string resourceId, string name, string parentIds, string mimeType, int resourceType, string createdTime, string modifiedTime, string checksum, long size, bool trashed) {
+            if (eventSink != null) {
+                eventSink.FireResourceList(resourceId, name, parentIds, mimeType, resourceType, createdTime, modifiedTime, checksum, size, trashed);
+            }
+        }
+        public void FireSharedDriveList(string driveId, string name, string createdTime, bool hidden, int index, int count) {
+            if (eventSink != null) {
+                eventSink.FireSharedDriveList(driveId, name, createdTime, hidden, index, count);
+            }
+        }
+        private System.Threading.Tasks.Task InitializeBaseAsync() => base.ConnectAsync();
+        private System.Threading.Tasks.Task<string> GetFieldValueAsync(CommandRequest request) => base.ProcessRequestAsync(request);
+        private void SetBaseUrl(string url) => base.GB(url);
+        private void LogWarning(string message) => base.LW(message);
+        private sealed class ConnectState : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
+            public DriveClient Client;
+            private System.Runtime.CompilerServices.TaskAwaiter pendingAwaiter;
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                int state = State;
+                try {
+                    System.Runtime.CompilerServices.TaskAwaiter awaiter;
+                    if (state != 0) {
+                        awaiter = Client.InitializeBaseAsync().GetAwaiter();
+                        if (!awaiter.IsCompleted) {
+                            State = state = 0;
+                            pendingAwaiter = awaiter;
+                            DriveClient.ConnectState machine = this;
+                            Builder.AwaitUnsafeOnCompleted<System.Runtime.CompilerServices.TaskAwaiter, DriveClient.ConnectState>(ref awaiter, ref machine);
+                            return;
+                        }
+                    } else {
+                        awaiter = pendingAwaiter;
+                        pendingAwaiter = default(System.Runtime.CompilerServices.TaskAwaiter);
+                        State = state = -1;
+                    }
+                    awaiter.GetResult();
+                    Client.x();
+                } catch (System.Exception ex) {
+                    State = -2;
+                    Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                Builder.SetResult();
+            }
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+        private sealed class PropertyGetterState : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string> Builder;
+            public CommandRequest Request;
+            public DriveClient Client;
+            private System.Runtime.CompilerServices.TaskAwaiter<string> pendingAwaiter;
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                int state = State;
+                string result = "";
+                try {
+                    System.Runtime.CompilerServices.TaskAwaiter<string> awaiter = default(System.Runtime.CompilerServices.TaskAwaiter<string>);
+                    bool pending = true;
+                    if (state >= 0) {
+                        awaiter = pendingAwaiter;
+                        pendingAwaiter = default(System.Runtime.CompilerServices.TaskAwaiter<string>);
+                        State = -1;
+                    } else if (HandleLocally(out result)) {
+                        pending = false;
+                    } else if (Client.credentials == null ? false : Client.credentials.r(Request)) {
+                        state = 0;
+                        awaiter = Client.credentials.p(Request).GetAwaiter();
+                    } else if (Request.H("LogLevel") && !Request.a()) {
+                        state = 2;
+                        awaiter = Client.credentials.p(Request).GetAwaiter();
+                    } else {
+                        state = 1;
+                        awaiter = Client.GetFieldValueAsync(Request).GetAwaiter();
+                    }
+                    while (pending) {
+                        if (!awaiter.IsCompleted) {
+                            State = state;
+                            pendingAwaiter = awaiter;
+                            DriveClient.PropertyGetterState machine = this;
+                            Builder.AwaitUnsafeOnCompleted<System.Runtime.CompilerServices.TaskAwaiter<string>, DriveClient.PropertyGetterState>(ref awaiter, ref machine);
+                            return;
+                        }
+                        result = awaiter.GetResult();
+                        if (state == 2) {
+                            state = 3;
+                            awaiter = Client.GetFieldValueAsync(Request).GetAwaiter();
+                        } else {
+                            pending = false;
+                        }
+                    }
+                } catch (System.Exception ex) {
+                    State = -2;
+                    Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                Builder.SetResult(result);
+            }
+            private bool HandleLocally(out string result) {
+                DriveClient client = Client;
+                CommandRequest request = Request;
+                result = "";
+                if (request.H("ClientCreatedTime")) {
+                    if (request.a()) result = client.createdTimeFormat.K(); else client.createdTimeFormat.S(request.U());
+                    return true;
+                }
+                if (request.H("ClientModifiedTime")) {
+                    if (request.a()) result = client.modifiedTimeFormat.K(); else client.modifiedTimeFormat.S(request.U());
+                    return true;
+                }
+                if (request.H("DocsExportFormat")) {
+                    if (request.a()) result = client.docsExportFormat.K(); else client.docsExportFormat.S(request.U());
+                    return true;
+                }
+                if (request.H("DrawingsExportFormat")) {
+                    if (request.a()) result = client.drawingsExportFormat.K(); else client.drawingsExportFormat.S(request.U());
+                    return true;
+                }
+                if (request.H("HostName")) {
+                    if (request.a()) result = client.baseUrl.K(); else client.baseUrl.S(request.U());
+                    return true;
+                }
+                if (request.H("IconLink") && request.a()) {
+                    int index = request.H();
+                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.ecu[index]).GetBody();
+                    return true;
+                }
+                if (request.H("IncludeFolderProperties")) {
+                    if (request.a()) result = client.includeFolderProperties ? "True" : "False"; else client.includeFolderProperties = request.T();
+                    return true;
+                }
+                if (request.H("IncludeItemsFromAllDrives")) {
+                    if (request.a()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.T();
+                    return true;
+                }
+                if (request.H("ListResourcesMode")) {
+                    if (request.a()) result = client.GetListResourcesMode().ToString(); else client.SetListResourcesMode(request.J());
+                    return true;
+                }
+                if (request.H("ListResourcesScope")) {
+                    if (request.a()) result = client.GetListResourcesScope().ToString(); else client.SetListResourcesScope(request.J());
+                    return true;
+                }
+                if (request.H("MaxPermissionResults")) {
+                    if (request.a()) result = client.GetMaxPermissionResults().ToString(); else client.SetMaxPermissionResults(request.J());
+                    return true;
+                }
+                if (request.H("MaxResults")) {
+                    if (request.a()) result = client.GetMaxResults().ToString(); else client.SetMaxResults(request.J());
+                    return true;
+                }
+                if (request.H("MaxSharedDriveResults")) {
+                    if (request.a()) result = client.GetMaxSharedDriveResults().ToString(); else client.SetMaxSharedDriveResults(request.J());
+                    return true;
+                }
+                if (request.H("NormalizedFileName") && request.a()) {
+                    int index = request.H();
+                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
+                    TextBuffer2 name = new TextBuffer2();
+                    client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
+                    result = name.K();
+                    return true;
+                }
+                if (request.H("ResourceKey") && request.a()) {
+                    int index = request.H();
+                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.ecu[index]).GetTag();
+                    return true;
+                }
+                if (request.H("SearchIncomplete") && request.a()) {
+                    result = client.isFolderOnly.ToString();
+                    return true;
+                }
+                if (request.H("SharedDriveId")) {
+                    if (request.a()) result = client.GetMimeType(); else client.SetMimeType(request.U());
+                    return true;
+                }
+                if (request.H("SheetsExportFormat")) {
+                    if (request.a()) result = client.sheetsExportFormat.K(); else client.sheetsExportFormat.S(request.U());
+                    return true;
+                }
+                if (request.H("SlidesExportFormat")) {
+                    if (request.a()) result = client.presentationExtension.K(); else client.presentationExtension.S(request.U());
+                    return true;
+                }
+                if (request.H("TransferOwnership")) {
+                    if (request.a()) result = client.includeTrashed ? "True" : "False"; else client.includeTrashed = request.T();
+                    return true;
+                }
+                if (request.H("UseDomainAdminAccess")) {
+                    if (request.a()) result = client.isDownloadEnabled ? "True" : "False"; else client.isDownloadEnabled = request.T();
+                    return true;
+                }
+                if (request.H("IncludeAllFields")) {
+                    if (request.a()) {
+                        result = client.defaultFieldsMode.Z("*") ? "True" : "False";
+                    } else if (request.T()) {
+                        client.defaultFieldsMode.S("*");
+                    } else {
+                        client.defaultFieldsMode.S("default");
+                    }
+                    return true;
+                }
+                if (request.H("RequestedFields")) {
+                    if (request.a()) result = client.defaultFieldsMode.K(); else client.defaultFieldsMode.S(request.U());
+                    return true;
+                }
+                if (request.H("RevisionId")) {
+                    if (request.a()) result = client.revisionFilter.K(); else client.revisionFilter.S(request.U());
+                    return true;
+                }
+                return false;
+            }
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+        private sealed class ResourceIdCheckState : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
+            public string ResourceId;
+            public string Value;
+            public DriveClient Client;
+            private System.Runtime.CompilerServices.TaskAwaiter pendingAwaiter;
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                int state = State;
+                try {
+                    System.Runtime.CompilerServices.TaskAwaiter awaiter;
+                    if (state != 0) {
+                        Client.RequireResourceId(ResourceId, "Must specify a resource Id when calling this method.", true);
+                        awaiter = Client.CopyMetadataAsync(ResourceId, "", this.Value).GetAwaiter();
+                        if (!awaiter.IsCompleted) {
+                            State = state = 0;
+                            pendingAwaiter = awaiter;
+                            DriveClient.ResourceIdCheckState machine = this;
+                            Builder.AwaitUnsafeOnCompleted<System.Runtime.CompilerServices.TaskAwaiter, DriveClient.ResourceIdCheckState>(ref awaiter, ref machine);
+                            return;
+                        }
+                    } else {
+                        awaiter = pendingAwaiter;
+                        pendingAwaiter = default(System.Runtime.CompilerServices.TaskAwaiter);
+                        State = state = -1;
+                    }
+                    awaiter.GetResult();
+                } catch (System.Exception ex) {
+                    State = -2;
+                    Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                Builder.SetResult();
+            }
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+        private sealed class UpdateResourceState : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
+            public string Key;
+            public string Value;
+            public DriveClient Client;
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                try {
+                    Client.U(Client.queryParameters, Key, this.Value, false);
+                } catch (System.Exception ex) {
+                    State = -2;
+                    Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                Builder.SetResult();
+            }
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+        private sealed class CreatePermissionResultState : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string> Builder;
+            public string DriveId;
+            public int Role;
+            public int PermissionType;
+            public string Email;
+            public DriveClient Client;
+            private UploadWindow permission;
+            private System.Runtime.CompilerServices.TaskAwaiter pendingAwaiter;
+            void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext() {
+                int state = State;
+                string result;
+                try {
+                    System.Runtime.CompilerServices.TaskAwaiter awaiter;
+                    if (state != 0) {
+                        Client.RequireResourceId(DriveId, "Must specify a shared drive Id when calling this method.", true);
+                        Client.RequireName(this.Email, "Must specify an email when calling this method.");
+                        if (!(this.Role >= 0 && this.Role <= 5) || this.Role == 3) throw new ApiException(202, "Invalid role, must be 0, 1, 2, 4, or 5.");
+                        if (this.PermissionType < 0 || this.PermissionType > 1) throw new ApiException(202, "Invalid permission type, must be 0 or 1.");
+                        permission = new UploadWindow();
+                        permission.SetWidth(this.Role);
+                        permission.SetHeight(this.PermissionType);
+                        permission.SetFooter(this.Email);
+                        permission.SetLevel(1);
+                        awaiter = Client.SaveFileMetadataAsync(DriveId, permission).GetAwaiter();
+                        if (!awaiter.IsCompleted) {
+                            State = state = 0;
+                            pendingAwaiter = awaiter;
+                            DriveClient.CreatePermissionResultState machine = this;
+                            this.Builder.AwaitUnsafeOnCompleted<System.Runtime.CompilerServices.TaskAwaiter, DriveClient.CreatePermissionResultState>(ref awaiter, ref machine);
+                            return;
+                        }
+                    } else {
+                        awaiter = pendingAwaiter;
+                        pendingAwaiter = default(System.Runtime.CompilerServices.TaskAwaiter);
+                        State = state = -1;
+                    }
+                    awaiter.GetResult();
+                    ((ClientBase)Client).v("/json/id");
+                    result = ((ClientBase)Client).I();
+                } catch (System.Exception ex) {
+                    State = -2;
+                    permission = null;
+                    this.Builder.SetException(ex);
+                    return;
+                }
+                State = -2;
+                permission = null;
+                this.Builder.SetResult(result);
+            }
+            void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) {
+            }
+        }
+        private sealed partial class RefreshCredentialsStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine {
+            public int State;
+            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
+            public DriveClient Client;
+            private System.Runtime.CompilerServices.TaskAwaiter pendingAwaiter;
+        }
+    }
+}

@@ -1,0 +1,303 @@
+namespace CloudStorage
+{
+	using System;
+	using System.Threading.Tasks;
+
+	internal partial class DriveClient : ClientBase, IDriveFileOperations, ICertificateHolder, ICloudClient
+	{
+
+		public async Task LoadChangesList()
+		{
+			// With no stored page token from either source, one is obtained first so the changes
+			// request always carries a pageToken.
+			if ((ecx.W() == 0) && (edj.W() == 0))
+			{
+				await ja();
+			}
+			string changesServiceURL;
+			{
+				changesServiceURL = "/drive/v3/changes";
+			}
+
+			// The token checked first wins; the second is used only when the first is empty.
+			SetQueryParameter("pageToken", (ecx.W() > 0) ? ecx.K() : edj.K());
+			SetQueryParameter("supportsAllDrives", "true");
+			if (edd)
+			{
+				// Items from shared drives are requested only when edd is set, and the call is
+				// then scoped to one drive id.
+				SetQueryParameter("includeItemsFromAllDrives", "true");
+				jM("driveId", w.K());
+			}
+			// pageSize is sent only when edh is not -1, so -1 leaves the page size to the service.
+			r((edh != -1), "pageSize", edh);
+
+			await SendRequest(changesServiceURL, 1, "");
+
+			// The stored list is kept only when iby is set and a token from ecx exists, so pages
+			// can accumulate; otherwise each call starts from an empty list.
+			if ((!iby) || (ecx.W() == 0))
+			{
+				ecr.Clear();
+			}
+			await jw();
+
+			// A response carries either nextPageToken (more pages follow) or newStartPageToken
+			// (last page); the two branches store whichever came back.
+			if (await l("/json/nextPageToken"))
+			{
+				g(I());
+			}
+			else if (await l("/json/newStartPageToken"))
+			{
+				SendRequest(I());
+			}
+		}
+
+		public async Task LoadAbout()
+		{
+			// The fields mask limits the response to these properties; a property left out here
+			// never reaches the checks below.
+			mE("canCreateDrives,storageQuota(usageInDrive,limit,usage,usageInDriveTrash),user(emailAddress,displayName,permissionId)");
+			await SendRequest("/drive/v3/about", 1, "");
+			// Each value below is set only if present in the response, so missing properties keep
+			// whatever this call leaves.
+			ecq.K();
+			if (await l("/json/canCreateDrives"))
+			{
+				ecq.p(v());
+			}
+			if (await l("/json/storageQuota/usageInDrive"))
+			{
+				ecq.v(Z());
+			}
+			if (await l("/json/user/emailAddress"))
+			{
+				ecq.a(I());
+			}
+			if (await l("/json/user/displayName"))
+			{
+				ecq.q(I());
+			}
+			if (await l("/json/user/permissionId"))
+			{
+				ecq.l(I());
+			}
+			if (await l("/json/storageQuota/limit"))
+			{
+				ecq.D(Z());
+			}
+			if (await l("/json/storageQuota/usage"))
+			{
+				ecq.U(Z());
+			}
+			if (await l("/json/storageQuota/usageInDriveTrash"))
+			{
+				ecq.o(Z());
+			}
+		}
+
+		public async Task LoadFileList(string resourceIds)
+		{
+			StringList2 folderIdList = new StringList2();
+			// A non-empty revisionFilter switches every requested file to the short field list.
+			bool useMinimalFields = revisionFilter.W() > 0;
+			AddFieldsQuery(resourceIds, ",", folderIdList);
+
+			try
+			{
+				ObjectList2 files = new ObjectList2();
+				// Files are fetched one request per id, in input order, and are published only
+				// after all succeed, so a failure leaves ecu untouched.
+				for (int folderIndex = 0; folderIndex < folderIdList.U(); folderIndex++)
+				{
+					UploadRequest currentFile = new UploadRequest();
+					TextBuffer2 fieldsBuilder = new TextBuffer2();
+					if (edt.Z("default"))
+					{
+						fieldsBuilder.S(useMinimalFields ? "id,mimeType,modifiedTime,originalFilename,md5Checksum,size" : "copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink");
+					}
+					else
+					{
+						fieldsBuilder.S(edt.K());
+					}
+					await FetchFileMetadata(folderIdList.U(folderIndex), fieldsBuilder.K(), currentFile);
+					files.Add(currentFile);
+				}
+
+				if (useMinimalFields)
+				{
+					ecu.Clear();
+					p("");
+				}
+				else
+				{
+					ecu.Clear();
+					Z("");
+				}
+				for (int i = 0; i < files.Count; i++)
+				{
+					UploadRequest resultFile = (UploadRequest)files[i];
+					ecu.Add(resultFile);
+					FireResourceList(resultFile.GetToken(), resultFile.W(), resultFile.GetHeader(), resultFile.GetMethod(), resultFile.GetRetryCount(), resultFile.GetExtra(), resultFile.GetUrl(), resultFile.a(), resultFile.GetPosition(), resultFile.IsDone());
+				}
+			}
+			finally
+			{
+				GE();
+			}
+		}
+
+		public async Task LoadSharedDrive(string driveId)
+		{
+			RequireResourceId(driveId, "Must specify a shared drive Id when calling this method.", true);
+			TextBuffer2 requestUrl = new TextBuffer2();
+			ChunkStatus sharedDrive = new ChunkStatus();
+			requestUrl.S("/drive/v3/drives");
+			requestUrl.r('/');
+			requestUrl.eO(driveId);
+			mE("capabilities,createdTime,hidden,id,name,restrictions");
+			v(eds, "useDomainAdminAccess", "true");
+
+			await SendRequest(requestUrl.K(), 1, "");
+			await oS("/json", sharedDrive);
+
+			ecv.Clear();
+			mf("");
+			ecv.Add(sharedDrive);
+			FireSharedDriveList(sharedDrive.GetSubject(), sharedDrive.GetSummary(), sharedDrive.GetTitle(), sharedDrive.IsValid(), sharedDrive.GetIndex(), sharedDrive.GetTotal());
+		}
+
+		public async Task LoadPermission(string fileId, string permissionId)
+		{
+			RequireResourceId(fileId, "Must specify a file, folder, or shared drive Id when calling this method.", true);
+			RequireResourceId(permissionId, "Must specify a permission Id when calling this method.", true);
+			TextBuffer2 requestUrl = new TextBuffer2();
+			UploadWindow permission = new UploadWindow();
+			requestUrl.S("/drive/v3/files");
+			requestUrl.r('/');
+			requestUrl.eO(fileId);
+			requestUrl.v("/permissions/");
+			requestUrl.eO(permissionId);
+			SetQueryParameter("supportsAllDrives", "true");
+			mE("allowFileDiscovery,domain,emailAddress,id,role,type");
+			v(eds, "useDomainAdminAccess", "true");
+
+			await SendRequest(requestUrl.K(), 1, "");
+			await p("/json", permission);
+
+			ecs.Clear();
+			b("");
+			ecs.Add(permission);
+			FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
+		}
+
+		public async Task LoadParents(string resourceId)
+		{
+			RequireResourceId(resourceId, "Must specify a resource Id when calling this method.", true);
+			UploadRequest parentsResource = new UploadRequest();
+
+			try
+			{
+				icq = true;
+				eh();
+				await FetchFileMetadata(resourceId, "parents", parentsResource);
+				await mj(parentsResource.GetNote());
+			}
+			finally
+			{
+				icq = false;
+			}
+		}
+
+		public async Task LoadFolderQuery(string folderIds)
+		{
+			StringList2 Q;
+			TextBuffer2 A;
+			int G;
+
+			Q = new StringList2();
+			AddFieldsQuery(folderIds, ",", Q);
+			// An empty or separator-only id list is rejected before any request is built.
+			if (Q.U() == 0) throw new ApiException(604, "Must supply at least one folder Id when calling this method.");
+			A = new TextBuffer2();
+			// Two ids give: 'a' in parents or 'b' in parents.
+			for (G = 0; G < Q.U(); G++)
+			{
+				if (G > 0)
+				{
+					A.v(" or ");
+				}
+				A.r('\'');
+				A.v(Q.U(G));
+				A.v("' in parents");
+			}
+			U(icp, "q", A.K(), true);
+
+			await mC(true);
+		}
+
+		public async Task CheckUploadStatus()
+		{
+			TextBuffer2 path;
+			int savedChunkSize;
+
+			RequireName(edo.K(), "ResumeURL must be set before calling this method.");
+
+			// The chunk size and request path are saved because the status probe overwrites both;
+			// the finally block restores them.
+			savedChunkSize = tX();
+			path = new TextBuffer2();
+			TextBuffer2 entityPart = new TextBuffer2();
+			path.S(tC());
+			entityPart.v("Content-Length: 0\r\n");
+			entityPart.v("Content-Range: bytes */*\r\n");
+			iS(0);
+			ih(entityPart.K());
+
+			try
+			{
+				try
+				{
+					eea = true;
+					await SendRequest(edo.K(), 5, "");
+				}
+				catch (ApiException)
+				{
+					// An error is swallowed only when jS() is 0 or less; any positive value
+					// rethrows it.
+					if (jS() > 0)
+					{
+						throw;
+					}
+				}
+			}
+			finally
+			{
+				iS(savedChunkSize);
+				ih(path.K());
+				eea = false;
+			}
+		}
+
+		public async Task LoadStartPageToken()
+		{
+			TextBuffer2 changesServiceURL;
+			{
+				changesServiceURL = new TextBuffer2();
+			}
+
+			changesServiceURL.S("/drive/v3/changes");
+			changesServiceURL.v("/startPageToken");
+
+			SetQueryParameter("supportsAllDrives", "true");
+			jM("driveId", w.K());
+
+			await SendRequest(changesServiceURL.K(), 1, "");
+
+			// Unlike the list call, the token is read without checking it is present.
+			base.v("/json/startPageToken");
+			SendRequest(I());
+		}
+	}
+}

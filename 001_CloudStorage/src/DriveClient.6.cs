@@ -1,0 +1,110 @@
+using System;
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	partial class DriveClient : ClientBase, IDriveFileOperations, ICertificateHolder, ICloudClient {
+		  async Task UpdateItemAsync(string path, UploadRequest record) {
+		    if (await t(path, "/copyRequiresWriterPermission")) {
+		      // The stored flag is the inverse of the value read.
+		      record.SetReady(!v());
+		    }
+		    if (await t(path, "/createdTime")) {
+		      record.SetUrl(I());
+		    }
+		    if (await t(path, "/description")) {
+		      record.SetMethod(I());
+		    }
+		    if (await t(path, "/fullFileExtension")) {
+		      record.SetHeader(I());
+		    }
+		    if (await t(path, "/iconLink")) {
+		      record.SetBody(I());
+		    }
+		    if (await t(path, "/id")) {
+		      record.SetToken(I());
+		    }
+		    if (await t(path, "/md5Checksum")) {
+		      record.SetKey(I());
+		    }
+		    if (await t(path, "/mimeType")) {
+		      record.SetSecret(I());
+		      // The MIME type is compared with the Drive folder type; a result of 0 (a match)
+		      // stores 1, and anything else stores 0.
+		      record.SetRetryCount(((CharsetHolder)this).C(record.e(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
+		    }
+		    if (await t(path, "/modifiedTime")) {
+		      record.SetRegion(I());
+		    }
+		    if (await t(path, "/name")) {
+		      record.SetBucket(I());
+		    }
+		    if (await t(path, "/originalFilename")) {
+		      record.SetPrefix(I());
+		    }
+		    // Path positions start at 1, so only the first owner is read.
+		    if (await t(path, "/owners/[1]/displayName")) {
+		      record.SetSuffix(I());
+		    }
+		    if (await t(path, "/owners/[1]/emailAddress")) {
+		      record.SetLabel(I());
+		    }
+		    if (await t(path, "/parents")) {
+		      TextBuffer2 parentsPath = new TextBuffer2();
+		      parentsPath.S(path);
+		      parentsPath.v("/parents");
+		      StringList2 parents = new StringList2();
+		      int parentCount = C();
+		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
+		      for (int m = 1; !(m > parentCount); m++) {
+		        X(parentsPath.K(), m);
+		        parents.b(I());
+		      }
+		      I(parents, ",", parentsPath);
+		      record.SetNote(parentsPath.K());
+		    }
+		    if (await t(path, "/driveId")) {
+		      record.SetExtra(I());
+		    }
+		    if (await t(path, "/resourceKey")) {
+		      record.SetTag(I());
+		    }
+		    if (await t(path, "/size")) {
+		      record.SetPosition(Z());
+		    }
+		    if (await t(path, "/starred")) {
+		      record.SetPaused(v());
+		    }
+		    if (await t(path, "/trashed")) {
+		      record.SetDone(v());
+		    }
+		    if (await t(path, "/viewedByMe")) {
+		      record.SetCanceled(v());
+		    }
+		    if (await t(path, "/webViewLink")) {
+		      record.SetError(I());
+		    }
+		  }
+
+		  async Task LoadSharedDrivesAsync() {
+		    TextBuffer2 drivePath = new TextBuffer2();
+		    drivePath.S("/json/drives");
+		    v(drivePath.K());
+		    int driveCount = C();
+		    for (int index = 0; index < driveCount; index++) {
+		      var drive = new ChunkStatus();
+		      // The path is rebuilt from "/json/drives" on every pass because one buffer serves
+		      // all drives.
+		      drivePath.S("/json/drives");
+		      drivePath.v("/[");
+		      // index + 1 goes between the brackets, so the first drive is addressed as "[1]".
+		      drivePath.M(index + 1);
+		      drivePath.r(']');
+		      await AddPermissionAsync(drivePath.K(), drive);
+		      // Each drive is stored before its event fires.
+		      ecv.Add(drive);
+		      FireSharedDriveList(drive.GetSubject(), drive.GetSummary(), drive.GetTitle(), drive.IsValid(), drive.GetIndex(), drive.GetTotal());
+		    }
+		  }
+	}
+}

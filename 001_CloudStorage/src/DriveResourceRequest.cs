@@ -1,0 +1,1492 @@
+namespace CloudStorage {
+internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettings, IBlobEvents {
+
+  private ObjectList drives = new ObjectList( );
+  private ObjectList queryParams = new ObjectList( );
+  private int listDrivesScope;
+  private bool listSharedResources;
+  private int maxResults;
+  private bool renameIfExists;
+  private ObjectList resources = new ObjectList( );
+  private TextBuffer accessToken = new TextBuffer( );
+  private TextBuffer deltaToken = new TextBuffer( );
+  private TextBuffer resourceId = new TextBuffer( );
+  private TextBuffer percentComplete = new TextBuffer( );
+  private TextBuffer copyStatus = new TextBuffer( );
+  private TextBuffer copyStatusUrl = new TextBuffer( );
+  private TextBuffer copyToDrive = new TextBuffer( );
+  private TextBuffer createLinkScope = new TextBuffer( );
+  private TextBuffer driveId = new TextBuffer( );
+  private TextBuffer itemUrl = new TextBuffer( );
+  private TextBuffer endpoint = new TextBuffer( );
+  private TextBuffer groupId = new TextBuffer( );
+  private TextBuffer nextLink = new TextBuffer( );
+  private TextBuffer relativePath = new TextBuffer( );
+  private TextBuffer remoteId = new TextBuffer( );
+  private TextBuffer remotePath = new TextBuffer( );
+  private ByteBuffer uploadBuffer = new ByteBuffer( );
+  private TextBuffer parentId = new TextBuffer( );
+  private TextBuffer resumeUrl = new TextBuffer( );
+  private TextBuffer searchLink = new TextBuffer( );
+  private TextBuffer siteId = new TextBuffer( );
+  private TextBuffer clientCreatedTime = new TextBuffer( );
+  private TextBuffer clientModifiedTime = new TextBuffer( );
+  private TextBuffer uploadExpDate = new TextBuffer( );
+  private TextBuffer userId = new TextBuffer( );
+  private TextBuffer specialFolder = new TextBuffer( );
+  private OAuthClient2 oauth;
+  private IResourceEvents events = null;
+  private bool decodeQuery;
+  private bool omitAuthorization;
+  private bool absoluteUrl;
+  private bool skipQueryParams;
+  private int lastListMode;
+  private TextBuffer conflictBehavior = new TextBuffer( );
+
+  public DriveResourceRequest(object owner, object context) : base(owner, context) {
+
+    if (owner is IResourceEvents) events = (IResourceEvents)owner;
+
+    oauth = new OAuthClient2(null, context, this);
+    oauth.ConfigureParams("https://login.microsoftonline.com/common/oauth2/v2.0/authorize", "https://login.microsoftonline.com/common/oauth2/v2.0/token", "");
+    InitializeState();
+  }
+
+  private void InitializeState() {
+    this.decodeQuery = false;
+    this.omitAuthorization = false;
+    this.absoluteUrl = false;
+    this.skipQueryParams = false;
+    this.lastListMode = -1;
+    listDrivesScope = 0;
+    listSharedResources = false;
+    maxResults = -1;
+    renameIfExists = false;
+    er("application/json");
+    this.Qy(1);
+    this.deltaToken.n();
+    conflictBehavior.n();
+    resourceId.n();
+    percentComplete.I("0.0");
+    copyStatus.n();
+    copyStatusUrl.n();
+    copyToDrive.n();
+    createLinkScope.I("anonymous");
+    driveId.n();
+    drives.Clear();
+    itemUrl.n();
+    endpoint.I("https://graph.microsoft.com");
+    groupId.n();
+    rda.Clear();
+    nextLink.n();
+    relativePath.n();
+    remoteId.n();
+    remotePath.n();
+    resources.Clear();
+    uploadBuffer.q();
+    parentId.n();
+    resumeUrl.n();
+    searchLink.n();
+    siteId.n();
+    clientCreatedTime.n();
+    clientModifiedTime.n();
+    uploadExpDate.n();
+    this.accessToken.n();
+    oauth.ConfigureParams("https://login.microsoftonline.com/common/oauth2/v2.0/authorize", "https://login.microsoftonline.com/common/oauth2/v2.0/token", "");
+  }
+
+  public override void SetAccessToken(string token) {
+    this.accessToken.I(token);
+    base.SetAccessToken(token);
+  }
+
+  public override string GetAccessToken() {
+    return this.accessToken.M();
+  }
+
+  public string IsJsonContent() {
+    return this.deltaToken.M();
+  }
+
+  public void SetDeltaToken(string token) {
+    // A delta token and a next link are mutually exclusive: setting a non-empty delta token clears
+    // any stored next link, and SetNextLink does the reverse, so ListResources mode 0 never sees
+    // both.
+    if (I(token) > 0 && I(NodeText()) > 0) {
+      SetNextLink("");
+    }
+    this.deltaToken.I(token);
+  }
+
+  public string GetResourceId() {
+    return this.resourceId.M();
+  }
+
+  public string GetPercentComplete() {
+    return this.percentComplete.M();
+  }
+
+  public string GetCopyStatus() {
+    return this.copyStatus.M();
+  }
+
+  public string GetCreateLinkScope() {
+    return this.createLinkScope.M();
+  }
+
+  public void SetCreateLinkScope(string value) {
+    TextBuffer scope = new TextBuffer();
+    // Normalizes the scope before the check and stores the normalized form, so only "anonymous" or
+    // "organization" reach the link request body.
+    scope.I(value);
+    scope.g();
+    if (! (scope.Z("anonymous") || scope.Z("organization"))) throw new ServiceException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
+    this.createLinkScope.I(scope.M());
+  }
+
+  public string ChildNodes() {
+    return this.driveId.M();
+  }
+
+  public void SetDriveId(string value) {
+    this.driveId.I(value);
+  }
+
+  public virtual ObjectList ChildCount() {
+    return this.drives;
+  }
+
+  public string GetItemUrl() {
+    return this.itemUrl.M();
+  }
+
+  public void SetItemUrl(string value) {
+    this.itemUrl.I(value);
+  }
+
+  public string ResetHeaderWriter() {
+    return this.endpoint.M();
+  }
+
+  public void SetEndpoint(string value) {
+    this.endpoint.I(value);
+    this.endpoint.l();
+    if (this.endpoint.T() == 0) {
+      this.endpoint.I("https://graph.microsoft.com");
+    } else if (this.endpoint.ee("/")) {
+      this.endpoint.T(0, this.endpoint.T() - 1);
+    }
+  }
+
+  public int GetListDrivesScope() {
+    return this.listDrivesScope;
+  }
+
+  public void SetListDrivesScope(int scope) {
+    // 0 lists the user's drives, 1 lists group drives, 2 lists site drives. The switch in
+    // ListDrives uses these values.
+    if (scope < 0 || scope > 2) throw new ServiceException(202, "ListDrivesScope must be set to 0, 1, or 2.");
+    this.listDrivesScope = scope;
+  }
+
+  public int GetMaxResults() {
+    return this.maxResults;
+  }
+
+  public void SetMaxResults(int value) {
+    // Accepts -1, meaning no limit and no $top parameter, or 1 through 1000. Zero, other negatives
+    // and values above 1000 are rejected.
+    if (! (value == -1 || value >= 1) || value > 1000) throw new ServiceException(202, "Valid values for MaxResults are -1 or 1-1000 (inclusive).");
+    this.maxResults = value;
+  }
+
+  public string NodeText() {
+    return this.nextLink.M();
+  }
+
+  public void SetNextLink(string link) {
+    // Mirror of SetDeltaToken: a non-empty next link drops the delta token. The two setters call
+    // each other only when both values are non-empty, and each clears the other first, so the
+    // recursion stops after one step.
+    if (I(link) > 0 && I(IsJsonContent()) > 0) {
+      SetDeltaToken("");
+    }
+    this.nextLink.I(link);
+  }
+
+  public ObjectList ResetContentWriter() {
+    return this.queryParams;
+  }
+
+  public string GetRange() {
+    return base.R.M();
+  }
+
+  public void PathExists(string range) {
+    base.R.I(range);
+  }
+
+  public string GetRemoteId() {
+    return this.remoteId.M();
+  }
+
+  public void SetRemoteId(string value) {
+    this.remoteId.I(value);
+  }
+
+  public string GetRemotePath() {
+    return this.remotePath.M();
+  }
+
+  public void SetRemotePath(string value) {
+    this.remotePath.I(value);
+  }
+
+  public bool IsRenameIfExists() {
+    return this.renameIfExists;
+  }
+
+  public void SetRenameIfExists(bool value) {
+    this.renameIfExists = value;
+  }
+
+  public byte[] GetUploadBuffer() {
+    return this.uploadBuffer.v();
+  }
+
+  public void SetUploadBuffer(byte[] data) {
+    this.uploadBuffer.C(data);
+  }
+
+  public string GetParentId() {
+    return this.parentId.M();
+  }
+
+  public void SetParentId(string value) {
+    this.parentId.I(value);
+  }
+
+  public virtual ObjectList GetResourceList() {
+    return this.resources;
+  }
+
+  public string GetResumeUrl() {
+    return this.resumeUrl.M();
+  }
+
+  public void SetResumeUrl(string value) {
+    this.resumeUrl.I(value);
+  }
+
+  public string GetSearchLink() {
+    return this.searchLink.M();
+  }
+
+  public void SetSearchLink(string value) {
+    this.searchLink.I(value);
+  }
+
+  public ClientProfile GetAuthInfo() {
+    return oauth.GetParameters();
+  }
+
+  public override void ResetRequest() {
+    base.ResetRequest();
+    InitializeState();
+  }
+
+  protected internal override string GetOrSetProperty(ConfigLine setting) {
+
+    if (setting.l("ClientCreatedTime")) {
+      if (setting.p()) return this.clientCreatedTime.M();
+      this.clientCreatedTime.I(setting.e());
+    } else if (setting.l("ClientModifiedTime")) {
+      if (setting.p()) return this.clientModifiedTime.M();
+      this.clientModifiedTime.I(setting.e());
+    } else if (setting.l("CopyStatusUrl")) {
+      if (setting.p()) return this.copyStatusUrl.M();
+      this.copyStatusUrl.I(setting.e());
+    } else if (setting.l("CopyToDrive")) {
+      if (setting.p()) return this.copyToDrive.M();
+      this.copyToDrive.I(setting.e());
+    } else if (setting.l("CreateLinkScope")) {
+      if (setting.p()) return GetCreateLinkScope();
+      SetCreateLinkScope(setting.e());
+    } else if (setting.l("Endpoint")) {
+      if (setting.p()) return ResetHeaderWriter();
+      SetEndpoint(setting.e());
+    } else if (setting.l("GroupId")) {
+      if (setting.p()) return this.groupId.M();
+      this.groupId.I(setting.e());
+    } else if (setting.l("ListDrivesScope")) {
+      if (setting.p()) return GetListDrivesScope().ToString() ?? "";
+      SetListDrivesScope(setting.W());
+    } else if (setting.l("ListSharedResources")) {
+      if (setting.p()) return this.listSharedResources ? "True" : "False";
+      this.listSharedResources = setting.g();
+    } else if (setting.l("MaxResults")) {
+      if (setting.p()) return GetMaxResults().ToString() ?? "";
+      SetMaxResults(setting.W());
+    } else if (setting.l("RelativePath")) {
+      if (setting.p()) return this.relativePath.M();
+      this.relativePath.I(setting.e());
+    } else if (setting.l("RenameIfExists")) {
+      if (setting.p()) return IsRenameIfExists() ? "True" : "False";
+      SetRenameIfExists(setting.g());
+    } else if (setting.l("ResourceClientCreatedTime") && setting.p()) {
+      {
+        int index = setting.v();
+        if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
+        return GetResourceAt(index).a();
+      }
+    } else if (setting.l("ResourceClientModifiedTime") && setting.p()) {
+      {
+        int index = setting.v();
+        if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
+        return GetResourceAt(index).q();
+      }
+    } else if (setting.l("SiteId")) {
+      if (setting.p()) return this.siteId.M();
+      this.siteId.I(setting.e());
+    } else if (setting.l("SubSites") && setting.p()) {
+      {
+        TextBuffer subSites = new TextBuffer();
+        ListSubSites(subSites);
+        return subSites.M();
+      }
+    } else if (setting.l("UploadExpDate")) {
+      if (setting.p()) return this.uploadExpDate.M();
+      this.uploadExpDate.I(setting.e());
+    } else if (setting.l("UsersGroups") && setting.p()) {
+      {
+        TextBuffer groups = new TextBuffer();
+        ListUserGroups(groups);
+        return groups.M();
+      }
+    } else if (setting.l("Range")) {
+      if (setting.p()) return base.R.M();
+      base.R.I(setting.H());
+    } else if (setting.l("UserId")) {
+      if (setting.p()) return this.userId.M();
+      this.userId.I(setting.H());
+    } else if (setting.l("SpecialFolders")) {
+      if (setting.p()) return this.specialFolder.M();
+      this.specialFolder.I(setting.H());
+    } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
+      return oauth.ProcessSetting(setting);
+    } else if (setting.l("LogLevel")) {
+      if (setting.p()) return base.GetOrSetProperty(setting);
+      oauth.ProcessSetting(setting);
+      return base.GetOrSetProperty(setting);
+    } else return base.GetOrSetProperty(setting);
+    return "";
+  }
+
+  public void ResumeUpload() {
+    JB(resumeUrl.M(), "ResumeURL must be set before calling this method.");
+    // The resume URL is an absolute, pre-signed upload URL. It is used as given, without the
+    // endpoint prefix or the bearer token, and its query string is decoded and rebuilt.
+    absoluteUrl = omitAuthorization = decodeQuery = true;
+    AL(resumeUrl.M(), 6, "", false);
+    // The session state is cleared only after AL returns, so a failed resume leaves ResumeURL set
+    // and the caller can retry.
+    resumeUrl.n();
+    uploadExpDate.n();
+    rct = 0L;
+  }
+
+  public void Authorize(string name, string value) {
+    Aj(queryParams, name, value, false);
+  }
+
+  public void RefreshAccessToken() {
+    oauth.FetchAccessToken(true);
+    base.SetAccessToken(oauth.GetAccessToken());
+  }
+
+  public void CopyItem(string targetParentId, string newName) {
+    EnsureResourceSelected();
+    // A copy needs a new name, a new parent, or both. With neither, the copy would only duplicate
+    // the item in place.
+    if ((newName == null || I(newName) == 0) && (targetParentId == null || I(targetParentId) == 0)) throw new ServiceException(604, "At least one of NewName or ParentId must be specified when calling this method.");
+    MoveOrCopy(targetParentId, newName, true);
+  }
+
+  public string CreateFolder(string folderName) {
+    JB(folderName, "FolderName must be specified when calling this method.");
+    TextBuffer url = new TextBuffer();
+    BuildSelectedItemUrl("children", "", url);
+    // Note that the request body below writes the conflict behavior directly from renameIfExists,
+    // giving "rename" or "fail", not the "replace" value UpdateConflictBehavior can produce.
+    UpdateConflictBehavior();
+    base.ResetHeaderWriter();
+    HeaderWriter.jf();
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", renameIfExists ? "rename" : "fail", 2);
+    HeaderWriter.U("name", folderName, 2);
+    // fileSystemInfo is written only when at least one client time is set. A blank field inside it
+    // is left to WriteStringField.
+    if (clientCreatedTime.T() > 0 || clientModifiedTime.T() > 0) {
+      HeaderWriter.K("fileSystemInfo");
+      HeaderWriter.jf();
+      WriteStringField("createdDateTime", clientCreatedTime.M(), 2);
+      WriteStringField("lastModifiedDateTime", clientModifiedTime.M(), 2);
+      HeaderWriter.jR();
+    }
+    HeaderWriter.U("folder", "{}", 0);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+    SetPath("/json/id");
+    return base.NodeText();
+  }
+
+  public string CreateSharingLink(bool viewOnly) {
+    EnsureResourceSelected();
+    TextBuffer url = new TextBuffer();
+    BuildSelectedItemUrl("createLink", "", url);
+    base.ResetHeaderWriter();
+    HeaderWriter.jf();
+    HeaderWriter.U("type", viewOnly ? "view" : "edit", 2);
+    HeaderWriter.U("scope", createLinkScope.M(), 2);
+    HeaderWriter.jR();
+    a(url.M(), 2, HeaderWriter.I());
+    SetPath("/json/link/webUrl");
+    return base.NodeText();
+  }
+
+  public void DeleteItem() {
+    EnsureResourceSelected();
+    TextBuffer url = new TextBuffer();
+    BuildSelectedItemUrl("", "", url);
+    a(url.M(), 6, "");
+  }
+
+  public void DownloadContent() {
+    EnsureResourceSelected();
+    ResourceItem item = new ResourceItem();
+    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.M(), item);
+    // Only files can be downloaded. pR is the folder flag set by ReadResource, where 0 means the
+    // item has a "/file" facet.
+    if (item.pR() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
+    DownloadItem(item.pN());
+  }
+
+  public void FetchLatestDelta() {
+    // "latest" is a marker, not a real token. ListResources turns it into the query parameter
+    // token=latest and clears it before building the delta URL.
+    SetDeltaToken("latest");
+    FetchDelta();
+  }
+
+  public void GetDefaultDrive() {
+    TextBuffer url = new TextBuffer();
+    DriveInfo drive = new DriveInfo();
+    BuildDriveUrl(url);
+    a(url.M(), 1, "");
+    this.ReadDrive("/json", drive);
+    ClearDrives();
+    AddDrive(drive);
+    OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+  }
+
+  public void GetItem() {
+    EnsureResourceSelected();
+    ResourceItem item = new ResourceItem();
+    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.M(), item);
+    ClearResources();
+    AddResource(item);
+    FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+  }
+
+  public void FetchDelta() {
+    ListResources(0, "");
+  }
+
+  public void ListDrives() {
+    TextBuffer url = new TextBuffer();
+    if (itemUrl.T() > 0) {
+      absoluteUrl = skipQueryParams = true;
+      url.I(itemUrl.M());
+    } else {
+      switch (listDrivesScope) {
+        case 1:
+        if (groupId.T() > 0) {
+          url.I("/groups/");
+          url.eK(groupId.M());
+          url.v("/drives");
+        } else url.I("/drives");
+        break;
+        case 2:
+        if (siteId.T() > 0) {
+          url.I("/sites/");
+          url.eK(siteId.M());
+          url.v("/drives");
+        } else url.I("/sites/root/drives");
+        break;
+        default:
+        if (userId.T() > 0) url.K("/users/%s/drives", userId.M());
+        else url.I("/me/drives");
+        break;
+      }
+      if (maxResults > 0) JJ("$top", maxResults);
+    }
+    a(url.M(), 1, "");
+    // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
+    // page is appended. Otherwise the drive list starts over.
+    if (! (this.m && itemUrl.T() > 0)) ClearDrives();
+    ParseDrives();
+    // Stores the next page link back into ItemUrl, so calling ListDrives again fetches the next
+    // page. An empty value ends paging.
+    this.SetItemUrl(base.PathExists("/json/@odata.nextLink") ? base.NodeText() : "");
+  }
+
+  public void ListItems() {
+    ListResources(listSharedResources ? 3 : 1, "");
+  }
+
+  public void MoveItem(string targetParentId) {
+    EnsureResourceSelected();
+    Z(targetParentId, "ParentId must be specified when calling this method.", true);
+    MoveOrCopy(targetParentId, "", false);
+  }
+
+  public void CheckCopyStatus() {
+    JB(this.copyStatusUrl.M(), "CopyStatusURL must be set before calling this method.");
+    absoluteUrl = omitAuthorization = decodeQuery = true;
+    a(this.copyStatusUrl.M(), 1, "");
+    // The monitor response uses either key name for progress. Each value is reset on absence so
+    // stale data from an earlier poll is not reported.
+    if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.I("0.0");
+    if (! TryGetValue("/json/status", this.copyStatus)) this.copyStatus.n();
+    if (! TryGetValue("/json/resourceId", this.resourceId)) this.resourceId.n();
+    // A resourceId in the monitor response means the copy finished, even when the status field is
+    // missing or says otherwise. Completion then forces the progress to 100.0.
+    if (this.resourceId.T() > 0) this.copyStatus.I("completed");
+    if (this.copyStatus.Z("completed")) this.percentComplete.I("100.0");
+  }
+
+  public void QueryUploadStatus() {
+    JB(resumeUrl.M(), "ResumeURL must be set before calling this method.");
+    absoluteUrl = omitAuthorization = decodeQuery = true;
+    a(resumeUrl.M(), 1, "");
+    ParseUploadStatus();
+  }
+
+  public void SearchItems(string query) {
+    ListResources(2, query);
+  }
+
+  public void SendRequest(string method, string path, string body) {
+    switch (Y(method, 1)) {
+      case 1:
+      case 3:
+      case 2:
+      case 5:
+      case 7:
+      case 6:
+      break;
+      default:
+      throw new ServiceException(202, "HttpMethod must be GET, HEAD, POST, PUT, PATCH, or DELETE.");
+    }
+    if (I(path) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
+    TextBuffer url = new TextBuffer();
+    // A path that already starts with the endpoint is treated as an absolute URL, for example a
+    // next link from a prior response. Any other path is made relative with a leading slash.
+    if (I(path) >= this.endpoint.T() && U(this.endpoint.M(), path, this.endpoint.T()) == 0) {
+      url.I(path);
+      absoluteUrl = decodeQuery = true;
+    } else {
+      if (! (path[0] == '/')) {
+        url.K('/');
+      }
+      url.v(path);
+    }
+
+    H(false, -1L, false);
+    AL(url.M(), Y(method, 1), body, false);
+    this.W(this.uploadBuffer, false);
+    if (base.IsJsonContent()) {
+      TextBuffer text = new TextBuffer();
+      eb(text);
+      PV(text);
+    }
+  }
+
+  public void UpdateItem() {
+    EnsureResourceSelected();
+    ResourceItem item = FindResource(this.remoteId.M(), this.remotePath.M());
+    if (item == null) {
+      TextBuffer message = new TextBuffer();
+      message.I("Could not find an item in the Resource");
+      message.v("s collection property");
+      message.M(" with the specified resource %s.", this.remoteId.T() > 0 ? "id" : "path");
+      throw new ServiceException(604, message.M());
+    }
+
+    UpdateResourceMetadata(item);
+    // Folders get a metadata PATCH only. For files, the PATCH response is read back so the upload
+    // targets the item as it now is.
+    if (item.pR() != 0) return;
+    ResourceItem updated = new ResourceItem();
+    ReadResource("/json", updated);
+    UploadResource(updated, false);
+  }
+
+  public string UploadFile(string fileName) {
+    JB(fileName, "FileName must be specified when calling this method.");
+    ResourceItem item = new ResourceItem();
+    item.H(fileName);
+    UploadResource(item, true);
+    SetPath("/json/id");
+    return base.NodeText();
+  }
+
+  protected internal virtual void AddDrive(DriveInfo drive) {
+    this.drives.Add(drive);
+  }
+
+  protected internal virtual void ClearDrives() {
+    this.drives.Clear();
+  }
+
+  protected internal virtual void AddResource(ResourceItem item) {
+    this.resources.Add(item);
+  }
+
+  protected internal virtual void ClearResources() {
+    this.resources.Clear();
+  }
+
+  protected internal virtual int GetResourceCount() {
+    return this.resources.Count;
+  }
+
+  protected internal virtual ResourceItem GetResourceAt(int index) {
+    return (ResourceItem)this.resources[index];
+  }
+
+  protected internal virtual void OnDriveList(string id, string name, string description, int driveType, string ownerId, string ownerName) {
+    FireDriveList(id, name, description, driveType, ownerId, ownerName);
+  }
+
+  private void AppendRelativePath(string path, TextBuffer url) {
+    if (I(path) == 0) return;
+    TextBuffer normalized = new TextBuffer();
+    normalized.I(path);
+    normalized.l();
+    normalized.S("\\\\", "/");
+    normalized.S("\\", "/");
+    // Graph path addressing uses "item:/relative/path". The colon is added once, and slashes are
+    // merged so that exactly one separator joins the two parts. For example, "/me/drive/root" plus
+    // "a\\b" becomes "/me/drive/root:/a/b".
+    if (! url.et(":")) {
+      url.K(':');
+    }
+    if (url.ee("/") && normalized.eL("/")) {
+      normalized.C(1);
+    } else if (! (url.ee("/") || normalized.eL("/"))) {
+      url.K('/');
+    }
+
+    url.eK(normalized.M());
+  }
+
+  private void BuildDriveUrl(TextBuffer url) {
+    if (this.driveId.T() > 0) {
+      url.I("/drives/");
+      url.eK(this.driveId.M());
+    } else if (this.groupId.T() > 0) {
+      url.I("/groups/");
+      url.eK(this.groupId.M());
+      url.v("/drive");
+    } else if (siteId.T() > 0) {
+      url.I("/sites/");
+      url.eK(siteId.M());
+      url.v("/drive");
+    } else {
+      if (this.userId.T() > 0) url.K("/users/%s/drive", this.userId.M());
+      else url.I("/me/drive");
+    }
+  }
+
+  private void BuildSelectedItemUrl(string action, string childPath, TextBuffer url) {
+    BuildResourceUrl(action, GetRemoteId(), GetRemotePath(), this.relativePath.M(), childPath, url);
+  }
+
+  private void BuildItemUrl(string action, string id, string path, TextBuffer url) {
+    BuildResourceUrl(action, id, path, "", "", url);
+  }
+
+  private void BuildResourceUrl(string action, string id, string path, string relative, string childPath, TextBuffer url) {
+    BuildDriveUrl(url);
+    if (I(id) > 0) {
+      url.v("/items/");
+      url.eK(id);
+      AppendRelativePath(relative, url);
+    } else if (I(path) > 0) {
+      url.v("/root");
+      AppendRelativePath(path, url);
+    } else if (this.specialFolder.T() > 0) {
+      url.M("/special/%s", this.specialFolder.M());
+      AppendRelativePath(path, url);
+    } else {
+      url.v("/root");
+    }
+
+    AppendRelativePath(childPath, url);
+    // A path-addressed URL must close the path with ":" before the action, e.g.
+    // "/root:/a/b:/copy". An id-addressed URL only needs "/", e.g. "/items/X/copy".
+    if (I(action) > 0) {
+      if (url.et(":")) {
+        if (url.ee("/")) {
+          url.T(0, url.T() - 1);
+        }
+        url.K(':');
+      }
+      if (! url.ee("/")) {
+        url.K('/');
+      }
+      url.v(action);
+    }
+  }
+
+  private void MoveOrCopy(string targetParentId, string newName, bool copy) {
+    TextBuffer url = new TextBuffer();
+    TextBuffer headers = new TextBuffer();
+    TextBuffer savedHeaders = new TextBuffer();
+    // The caller's custom headers are saved and restored in the finally block, so a Prefer or
+    // If-Match header added for one request never leaks into the next.
+    savedHeaders.I(iY());
+    if (copy) {
+      headers.I(iY());
+      if (headers.T() > 0 && ! headers.ee("\r\n")) {
+        headers.v("\r\n");
+      }
+
+      headers.v("Prefer: respond-async\r\n");
+    }
+
+    BuildSelectedItemUrl(copy ? "copy" : "", "", url);
+    UpdateConflictBehavior();
+    base.ResetHeaderWriter();
+    HeaderWriter.jf();
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", this.conflictBehavior.M(), 2);
+    if (copy) {
+      WriteStringField("name", newName, 2);
+    }
+    if (I(targetParentId) > 0) {
+      TextBuffer savedDriveId = new TextBuffer();
+      TextBuffer parentRef = new TextBuffer();
+      parentRef.I(targetParentId);
+      HeaderWriter.K("parentReference");
+      HeaderWriter.jf();
+      if (copy && this.copyToDrive.T() > 0) {
+        HeaderWriter.U("driveId", this.copyToDrive.M(), 2);
+        // ResolveRootId builds its URL from driveId, so the target drive is swapped in briefly to
+        // resolve "root" there. The original value is restored even if the lookup throws.
+        savedDriveId.I(driveId.M());
+        driveId.I(this.copyToDrive.M());
+      }
+
+      try {
+        ResolveRootId(parentRef);
+      } finally {
+        if (copy && this.copyToDrive.T() > 0) driveId.I(savedDriveId.M());
+      }
+
+      HeaderWriter.U("id", parentRef.M(), 2);
+      HeaderWriter.jR();
+    }
+
+    HeaderWriter.jR();
+    try {
+      QG(headers.M());
+      a(url.M(), copy ? 2 : 7, HeaderWriter.I());
+    } finally {
+      QG(savedHeaders.M());
+    }
+
+    if (copy) {
+      // An asynchronous copy returns no item. The Location header is the only handle for polling
+      // through CheckCopyStatus.
+      this.copyStatusUrl.I(eO("Location"));
+      if (this.copyStatusUrl.T() == 0) throw new ServiceException(600, "Server did not return copy status monitor URL.");
+    }
+  }
+
+  private void DownloadItem(long size) {
+    TextBuffer url = new TextBuffer();
+    TextBuffer headers = new TextBuffer();
+    TextBuffer savedHeaders = new TextBuffer();
+    TextBuffer range = new TextBuffer();
+    try {
+      BuildSelectedItemUrl("content", "", url);
+      eJ(true);
+      // A Range header is sent when resuming a partial download (rct greater than 0) or when an
+      // explicit range is set.
+      if (rct > 0L || base.R.T() > 0) {
+        headers.I(iY());
+        savedHeaders.I(iY());
+        if (headers.T() > 0 && ! headers.ee("\r\n")) {
+          headers.v("\r\n");
+        }
+
+        eG(range);
+        headers.v("Range: ");
+        headers.e(range.S());
+        headers.v("\r\n");
+        QG(headers.M());
+      }
+
+      T(true, size);
+      AL(url.M(), 1, "", false);
+    } finally {
+      QG(savedHeaders.M());
+      this.mA();
+    }
+
+    W(this.uploadBuffer, true);
+  }
+
+  private int ParseQuotaState(string state) {
+    if (v(state, "normal") == 0) return 0;
+    else if (v(state, "nearing") == 0) return 1;
+    else if (v(state, "critical") == 0) return 2;
+    else return 3;
+  }
+
+  private int ParseDriveType(string type) {
+    if (v(type, "personal") == 0) return 0;
+    else if (v(type, "business") == 0) return 1;
+    else return 2;
+  }
+
+  private ResourceItem FindResource(string id, string path) {
+    bool hasId = I(id) > 0;
+    int count = GetResourceCount();
+    for (int i = 0; i < count; i++) {
+      ResourceItem item = GetResourceAt(i);
+      // An id match wins when an id is given. Otherwise the item is matched by path. Within one
+      // item, a path match is also accepted when the id differs.
+      if (hasId && v(id, item.Z()) == 0) return item;
+      if (v(path, item.pj()) == 0) return item;
+    }
+
+    return null;
+  }
+
+  protected internal void FetchResource(string id, string path, string relative, ResourceItem item) {
+    TextBuffer url = new TextBuffer();
+    BuildResourceUrl("", id, path, relative, "", url);
+    a(url.M(), 1, "");
+    ReadResource("/json", item);
+  }
+
+  private void ListSubSites(TextBuffer result) {
+    TextBuffer url = new TextBuffer();
+    StringList ids = new StringList();
+    url.I("/sites");
+    if (siteId.T() > 0) url.M("/%s/sites", siteId.M());
+    else Jm("search", "");
+    Jm("$select", "id");
+    a(url.M(), 1, "");
+    SetPath("/json/value");
+    int count = base.ChildCount();
+    while (count > 0) {
+      for (int i = 1; i <= count; i++) {
+        AppendIndexed("/json/value", i, "/id");
+        ids.q(base.NodeText());
+      }
+
+      if (TryGetValue("/json/@odata.nextLink", url)) {
+        absoluteUrl = skipQueryParams = true;
+        a(url.M(), 1, "");
+        count = base.ChildCount();
+      } else count = 0;
+    }
+
+    T(ids, ";", result);
+  }
+
+  private void ListUserGroups(TextBuffer result) {
+    TextBuffer url = new TextBuffer();
+    StringList ids = new StringList();
+    if (userId.T() > 0) url.K("/users/%s/memberOf", userId.M());
+    else url.I("/me/memberOf");
+    Jm("$select", "id");
+    a(url.M(), 1, "");
+    SetPath("/json/value");
+    int count = base.ChildCount();
+    while (count > 0) {
+      for (int i = 1; i <= count; i++) {
+        AppendIndexed("/json/value", i, "/@odata.type");
+        if (v("#microsoft.graph.group", base.NodeText()) == 0) {
+          AppendIndexed("/json/value", i, "/id");
+          ids.q(base.NodeText());
+        }
+      }
+
+      if (TryGetValue("/json/@odata.nextLink", url)) {
+        absoluteUrl = skipQueryParams = true;
+        a(url.M(), 1, "");
+        count = base.ChildCount();
+      } else count = 0;
+    }
+
+    T(ids, ";", result);
+  }
+
+  private void ListResources(int mode, string query) {
+    TextBuffer url = new TextBuffer();
+    bool isNextLink = true;
+    switch (mode) {
+      case 0:
+      if (deltaToken.ev("latest")) {
+        Jm("token", "latest");
+        this.deltaToken.n();
+      }
+      if (this.deltaToken.T() > 0) {
+        url.I(this.deltaToken.M());
+      } else if (this.nextLink.T() > 0) {
+        url.I(this.nextLink.M());
+      } else {
+        BuildItemUrl("delta", "", "", url);
+        isNextLink = false;
+      }
+      break;
+      case 1:
+      if (this.parentId.T() > 0) {
+        url.I(this.parentId.M());
+      } else {
+        BuildSelectedItemUrl("children", "", url);
+        isNextLink = false;
+      }
+      break;
+      case 3:
+      if (this.parentId.T() > 0) {
+        url.I(this.parentId.M());
+      } else {
+        if (this.userId.T() > 0) url.K("/users/%s/drive/sharedWithMe", this.userId.M());
+        else url.I("/me/drive/sharedWithMe");
+        isNextLink = false;
+      }
+      break;
+      case 2:
+      if (this.searchLink.T() > 0) {
+        url.I(this.searchLink.M());
+      } else {
+        BuildSelectedItemUrl("search", "", url);
+        url.v("(q='");
+        url.eK(query);
+        url.v("')");
+        isNextLink = false;
+      }
+      break;
+    }
+
+    if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
+    absoluteUrl = skipQueryParams = isNextLink;
+    a(url.M(), 1, "");
+    // Results accumulate only while paging with the same mode and the base flag m set. A fresh
+    // request or a mode change clears the list.
+    if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
+    ParseResources();
+    switch (mode) {
+      case 0:
+      // In delta mode the names cross on purpose: the next-page link goes into deltaToken and the
+      // final deltaLink goes into nextLink. Both become the URL source on the next FetchDelta.
+      // Because the setters exclude each other, the later call clears the earlier value when both
+      // are present.
+      SetDeltaToken(base.PathExists("/json/@odata.nextLink") ? base.NodeText() : "");
+      SetNextLink(base.PathExists("/json/@odata.deltaLink") ? base.NodeText() : "");
+      break;
+      case 1:
+      SetParentId(base.PathExists("/json/@odata.nextLink") ? base.NodeText() : "");
+      break;
+      case 2:
+      SetSearchLink(base.PathExists("/json/@odata.nextLink") ? base.NodeText() : "");
+      break;
+    }
+
+    lastListMode = mode;
+  }
+
+  private void ParseDrives() {
+    TextBuffer path = new TextBuffer();
+    SetPath("/json/value");
+    for (int count = base.ChildCount(), i = 1; i <= count; i++) {
+      DriveInfo drive = new DriveInfo();
+      path.K("/json/value/[%d]", i);
+      ReadDrive(path.M(), drive);
+      AddDrive(drive);
+      OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+    }
+  }
+
+  private void ReadDrive(string path, DriveInfo drive) {
+    if (PathExistsWithSuffix(path, "/quota/deleted")) drive.n(ReadLong());
+    if (PathExistsWithSuffix(path, "/description")) drive.D(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) drive.r(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) drive.K(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/id")) drive.e(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/displayName")) drive.W(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/id")) drive.e(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/displayName")) drive.W(base.NodeText());
+    if (PathExistsWithSuffix(path, "/quota/remaining")) drive.J(ReadLong());
+    if (PathExistsWithSuffix(path, "/quota/state")) drive.C(ParseQuotaState(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/total")) drive.I(ReadLong());
+    if (PathExistsWithSuffix(path, "/driveType")) drive.b(ParseDriveType(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/used")) drive.o(ReadLong());
+  }
+
+  private void ParseResources() {
+    TextBuffer path = new TextBuffer();
+    SetPath("/json/value");
+    for (int count = base.ChildCount(), i = 1; i <= count; i++) {
+      ResourceItem item = new ResourceItem();
+      path.K(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
+      ReadResource(path.M(), item);
+      AddResource(item);
+      FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+    }
+  }
+
+  private void ReadResource(string path, ResourceItem item) {
+    TextBuffer parentPath = new TextBuffer();
+    if (PathExistsWithSuffix(path, "/folder/childCount")) item.W(ReadInt());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/createdDateTime")) item.l(base.NodeText());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/lastModifiedDateTime")) item.p(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/crc32Hash")) item.J(base.NodeText());
+    if (PathExistsWithSuffix(path, "/createdDateTime")) item.n(base.NodeText());
+    item.g(PathExistsWithSuffix(path, "/deleted"));
+    if (PathExistsWithSuffix(path, "/description")) item.Y(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/driveId")) item.v(base.NodeText());
+    if (PathExistsWithSuffix(path, "/eTag")) item.M(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) item.U(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/mimeType")) item.q(base.NodeText());
+    if (PathExistsWithSuffix(path, "/lastModifiedDateTime")) item.b(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) item.H(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/id")) item.D(base.NodeText());
+    item.ll("");
+    if (PathExistsWithSuffix(path, "/parentReference/path")) {
+      parentPath.I(base.NodeText());
+      // Keeps only the part after the first ':' of a parentReference path such as
+      // "/drive/root:/a/b", giving "/a/b". The item path then becomes "/a/b/name". With no colon,
+      // the whole string is kept.
+      item.lW(parentPath.ef(parentPath.eR(':') + 1));
+      if (parentPath.T() > 0) {
+        parentPath.K("%s/%s", item.pa(), item.pv());
+        item.ll(parentPath.M());
+      }
+    }
+
+    if (PathExistsWithSuffix(path, "/file/hashes/quickXorHash")) item.lt(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/sha1Hash")) item.lp(base.NodeText());
+    if (PathExistsWithSuffix(path, "/size")) item.lE(ReadLong());
+    item.lJ(PathExistsWithSuffix(path, "/file") ? 0 : 1);
+    if (PathExistsWithSuffix(path, "/webUrl")) item.li(base.NodeText());
+    // Tries the item's three hash variants from index 2 down to 0 and keeps the first non-empty
+    // one.
+    for (int i = 2; i >= 0; i--) {
+      item.S(i);
+      if (I(item.T()) > 0) return;
+    }
+  }
+
+  private void ParseUploadStatus() {
+    TextBuffer range = new TextBuffer();
+    base.ContentWriter.M("/json/expirationDateTime");
+    uploadExpDate.I(base.ContentWriter.n());
+    base.ContentWriter.M("/json/nextExpectedRanges/[1]");
+    range.I(base.ContentWriter.n());
+    int dash = range.eR('-');
+    // nextExpectedRanges looks like "start-" or "start-end". The start offset becomes the resume
+    // position, e.g. "327680-" gives 327680. A leading dash or no dash at all is rejected.
+    if (dash > 0) {
+      range.T(0, dash);
+      rct = range.D();
+    } else throw new ServiceException(600, "Could not parse upload response.");
+  }
+
+  private void UpdateConflictBehavior() {
+    // Precedence: rename if RenameIfExists is set, otherwise replace if the base overwrite flag
+    // rcr is set, otherwise fail.
+    this.conflictBehavior.I(renameIfExists ? "rename" : rcr ? "replace" : "fail");
+
+  }
+
+  private void CreateUploadSession(ResourceItem item, bool isNew) {
+    TextBuffer url = new TextBuffer();
+    TextBuffer headers = new TextBuffer();
+    TextBuffer savedHeaders = new TextBuffer();
+    savedHeaders.I(iY());
+    headers.I(iY());
+    if (headers.T() > 0 && ! headers.ee("\r\n")) {
+      headers.v("\r\n");
+    }
+
+    if (! isNew && I(item.F()) > 0) {
+      // When replacing an existing item, If-Match with its eTag makes the server refuse the
+      // session if the file changed since it was listed.
+      headers.M("If-Match: %s\r\n", item.F());
+    }
+
+    if (isNew) BuildSelectedItemUrl("createUploadSession", item.pv(), url);
+    else BuildItemUrl("createUploadSession", "", item.pj(), url);
+    UpdateConflictBehavior();
+    base.ResetHeaderWriter();
+    HeaderWriter.jf();
+    HeaderWriter.K("item");
+    HeaderWriter.jf();
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.M() : "replace", 2);
+    if (isNew) {
+      HeaderWriter.U("name", item.pv(), 2);
+      if (this.clientCreatedTime.T() > 0 || this.clientModifiedTime.T() > 0) {
+        HeaderWriter.K("fileSystemInfo");
+        HeaderWriter.jf();
+        WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
+        WriteStringField("lastModifiedDateTime", this.clientModifiedTime.M(), 2);
+        HeaderWriter.jR();
+      }
+
+    }
+
+    HeaderWriter.jR();
+    HeaderWriter.jR();
+    try {
+      QG(headers.M());
+      a(url.M(), 2, HeaderWriter.I());
+    } finally {
+      QG(savedHeaders.M());
+    }
+
+    if (! TryGetValue("/json/expirationDateTime", uploadExpDate) || ! TryGetValue("/json/uploadUrl", resumeUrl)) throw new ServiceException(600, "Failed to create upload session.");
+  }
+
+  private void ResolveRootId(TextBuffer id) {
+    // The literal "root" is swapped for the drive root's real id, which the parentReference body
+    // needs. Any other value is passed through unchanged.
+    if (! id.ev("root")) return;
+    TextBuffer url = new TextBuffer();
+    BuildDriveUrl(url);
+    url.v("/root");
+    Jm("$select", "id");
+    a(url.M(), 1, "");
+    SetPath("/json/id");
+    id.I(base.NodeText());
+  }
+
+  private void UploadResource(ResourceItem item, bool isNew) {
+    if (rcv && rct > 0L && resumeUrl.T() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
+    my();
+    TextBuffer tempPath = new TextBuffer();
+    bool usingTempFile = false;
+    long length = eI(uploadBuffer);
+    // Folders are never uploaded. An empty replacement for an existing item is skipped, while an
+    // empty new file still gets created below.
+    if (item.pR() != 0 || length == 0L && ! isNew) return;
+    if ((length > 0L || rcy != null) && mk()) {
+      ea(tempPath);
+      AB(tempPath.M(), true, uploadBuffer, rcy);
+      usingTempFile = true;
+      length = el(tempPath.M());
+    }
+
+    TextBuffer savedContentType = new TextBuffer();
+    TextBuffer savedHeaders = new TextBuffer();
+    int savedMode = tt();
+    try {
+      savedContentType.I(ig());
+      savedHeaders.I(iY());
+      mR();
+      base.N = true;
+      // Zero-byte files go through a single PUT to /content, because the upload session path needs
+      // at least one byte range.
+      if (length == 0L) {
+        TextBuffer url = new TextBuffer();
+        BuildSelectedItemUrl("content", item.pv(), url);
+        UpdateConflictBehavior();
+        Jm("@microsoft.graph.conflictBehavior", conflictBehavior.M());
+        er("application/octet-stream");
+        try {
+          eS(0L);
+          a(url.M(), 5, "");
+        } finally {
+          mH();
+        }
+      } else {
+        // A session is created unless a resumable upload is continuing from a known offset, in
+        // which case the stored ResumeURL is reused.
+        if (! (rcv && rct > 0L)) CreateUploadSession(item, isNew);
+        er("application/octet-stream");
+        if (rcv) {
+          Qy(0);
+          q(length, uploadBuffer, tempPath.M());
+        } else UploadInSingleRequest(length, tempPath.M());
+      }
+
+    } finally {
+      if (usingTempFile) eM(tempPath.M());
+      er(savedContentType.M());
+      QG(savedHeaders.M());
+      Qy(savedMode);
+      base.N = false;
+      ResetFlags();
+    }
+  }
+
+  private void EnsureResourceSelected() {
+    if (this.remoteId.T() == 0 && this.remotePath.T() == 0) throw new ServiceException(604, "A resource must be selected using RemoteId or RemotePath before attempting this operation.");
+  }
+
+  private void UpdateResourceMetadata(ResourceItem item) {
+    TextBuffer url = new TextBuffer();
+    TextBuffer headers = new TextBuffer();
+    TextBuffer savedHeaders = new TextBuffer();
+    TextBuffer parentRef = new TextBuffer();
+    savedHeaders.I(iY());
+    headers.I(iY());
+    if (headers.T() > 0 && ! headers.ee("\r\n")) {
+      headers.v("\r\n");
+    }
+
+    if (I(item.F()) > 0) {
+      headers.M("If-Match: %s\r\n", item.F());
+    }
+
+    BuildItemUrl("", item.Z(), item.pj(), url);
+    UpdateConflictBehavior();
+    base.ResetHeaderWriter();
+    HeaderWriter.jf();
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.M(), 2);
+    HeaderWriter.U("name", item.pv(), 2);
+    WriteStringField("description", item.U(), 2);
+    parentRef.I(item.pc());
+    ResolveRootId(parentRef);
+    if (parentRef.T() > 0) {
+      HeaderWriter.K("parentReference");
+      HeaderWriter.jf();
+      HeaderWriter.U("id", parentRef.M(), 2);
+      HeaderWriter.jR();
+    } else if (I(item.pa()) > 0) {
+      parentRef.I("/drive/root:");
+      parentRef.v(item.pa());
+      HeaderWriter.K("parentReference");
+      HeaderWriter.jf();
+      HeaderWriter.U("path", parentRef.M(), 2);
+      HeaderWriter.jR();
+    }
+
+    if (this.clientCreatedTime.T() > 0 || this.clientModifiedTime.T() > 0) {
+      HeaderWriter.K("fileSystemInfo");
+      HeaderWriter.jf();
+      WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
+      WriteStringField("lastModifiedDateTime", this.clientModifiedTime.M(), 2);
+      HeaderWriter.jR();
+    }
+
+    HeaderWriter.jR();
+    try {
+      QG(headers.M());
+      a(url.M(), 7, HeaderWriter.I());
+    } finally {
+      QG(savedHeaders.M());
+    }
+
+    if (this.clientCreatedTime.T() > 0) {
+      item.l(this.clientCreatedTime.M());
+    }
+
+    if (this.clientModifiedTime.T() > 0) {
+      item.p(this.clientModifiedTime.M());
+    }
+  }
+
+  private void UploadInSingleRequest(long length, string tempPath) {
+    // A single request covers the whole range "0-(length-1)/length", for example "bytes 0-9/10"
+    // for 10 bytes.
+    SetContentRange(0L, length - 1L, length);
+    bool fromBuffer = eh(tempPath);
+    if (fromBuffer && uploadBuffer.l() == 0) return;
+    try {
+      eS(length);
+      absoluteUrl = omitAuthorization = decodeQuery = true;
+      if (fromBuffer) SendRequestBody(resumeUrl.M(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
+      else a(resumeUrl.M(), 5, "");
+    } finally {
+      mH();
+    }
+  }
+
+  protected internal override void OnFragmentSent(ByteBuffer fragment, long total) {
+    absoluteUrl = omitAuthorization = decodeQuery = true;
+    // Each fragment covers bytes from rct to rct plus its length minus one. After sending, rct
+    // moves to the running total. A 202 response means more data is expected, so the server's
+    // expected range replaces rct.
+    SetContentRange(rct, this.rct + fragment.l() - 1L, total);
+    SendRequestBody(resumeUrl.M(), 5, fragment.v(), fragment.l(), true);
+    rct = total;
+    TextBuffer status = new TextBuffer();
+    status.I(iz());
+    if (status.et("202")) ParseUploadStatus();
+  }
+
+  private void SetContentRange(long start, long end, long total) {
+    TextBuffer header = new TextBuffer();
+    header.v("Content-Range: bytes ");
+    header.o(start);
+    header.K('-');
+    header.o(end);
+    header.K('/');
+    header.o(total);
+    header.v("\r\n");
+    QG(header.M());
+  }
+
+  private void BuildRequestUrl(string path, TextBuffer url) {
+    if (! absoluteUrl) {
+      url.I(this.endpoint.M());
+      url.v("/v1.0");
+    }
+
+    url.v(path);
+    // Query parameters already in the path, such as those in next links, are split out and
+    // re-added through Jm, so they merge with the configured parameters into one query string.
+    // Pairs with an empty name are dropped.
+    url.p();
+    if (skipQueryParams) return;
+    int queryStart;
+    for (int i = 0; i < this.queryParams.Count; i++) {
+      NameValuePair param = (NameValuePair)this.queryParams[i];
+      Jm(param.b(), param.n());
+    }
+
+    queryStart = url.eR('?');
+    if (queryStart > -1) {
+      StringList pairs = new StringList();
+      J(url.ef(queryStart + 1), "&", pairs);
+      url.T(0, queryStart);
+      TextBuffer name = new TextBuffer();
+      TextBuffer value = new TextBuffer();
+      int index = 0;
+      while (index < pairs.x()) {
+        name.I(pairs.H(index));
+        int separator = name.eR('=');
+        if (separator >= 0 && separator < name.T() - 1) {
+          if (separator == 0) {
+            index++;
+            continue;
+          }
+          value.I(name.ef(separator + 1));
+          name.T(0, separator);
+        } else value.n();
+        if (decodeQuery) {
+          name.W();
+          value.W();
+          if (ByteArrayHelper.fN(value.S())) {
+            value.p(value.S());
+          }
+        }
+
+        Jm(name.M(), value.M());
+        index++;
+      }
+    }
+
+    for (int i = 0; i < this.rda.Count; i++) {
+      NameValuePair param = (NameValuePair)this.rda[i];
+      url.K(i > 0 ? '&' : '?');
+      url.eK(param.b());
+      url.K('=');
+      url.eK(param.n());
+    }
+  }
+
+  protected internal override void SendRequestBody(string path, int method, byte[] body, int length, bool isUpload) {
+    if (length < 0) length = body.Length;
+    // A token is fetched from OAuth only when none was set explicitly. Pre-signed URLs skip this
+    // step entirely.
+    if (this.oauth.HasAccessToken() && ! this.omitAuthorization && this.accessToken.T() == 0) {
+      if (oauth.IsAutomaticRefresh()) oauth.FetchAccessToken(false);
+      base.SetAccessToken(oauth.GetAccessToken());
+    }
+
+    TextBuffer fullUrl = new TextBuffer();
+    TextBuffer savedToken = new TextBuffer();
+    try {
+      if (this.omitAuthorization) {
+        savedToken.I(base.GetAccessToken());
+        base.SetAccessToken("");
+      }
+
+      BuildRequestUrl(path, fullUrl);
+      et(fullUrl.M());
+      C(body, 0, length);
+      D(method, isUpload);
+    } finally {
+      // The token is restored only when one was saved, so a request made with omitAuthorization
+      // cannot wipe the bearer token for later calls.
+      if (savedToken.T() > 0) {
+        base.SetAccessToken(savedToken.M());
+      }
+
+      if (! base.N) mR();
+      mS();
+      ResetFlags();
+    }
+  }
+
+  protected internal override void ResetFlags() {
+    skipQueryParams = false;
+    this.absoluteUrl = false;
+    this.omitAuthorization = false;
+    decodeQuery = false;
+    base.ResetFlags();
+  }
+
+  protected internal override void ThrowServerError(TextBuffer response) {
+    TextBuffer message = new TextBuffer();
+    base.ResetContentWriter();
+    try {
+      base.ContentWriter.I(response.M());
+      base.ContentWriter.jI();
+      message.I("Server Error");
+      if (base.PathExists("/json/error/code")) {
+        message.M(" [%s]: ", base.NodeText());
+      } else {
+        message.v(": ");
+      }
+
+      base.ContentWriter.M("/json/error/message");
+      message.v(base.ContentWriter.n());
+    } catch (System.Exception) {
+      message.J(response.S());
+    }
+
+    // Authentication failures map to error 603, so callers can tell them apart from general server
+    // errors (600).
+    if (message.et("accessDenied") || message.et("unauthenticated") || message.et("Unauthorized")) {
+      throw new ServiceException(603, message.M());
+    }
+
+    throw new ServiceException(600, message.M());
+  }
+
+  public void FireDriveList(string id, string name, string description, int driveType, string ownerId, string ownerName) {
+    if (events != null) {
+      events.FireDriveList(id, name, description, driveType, ownerId, ownerName);
+    }
+  }
+
+  public override void FireFragmentComplete(int fragment, int count, bool[] cancel) {
+    if (events != null) {
+      events.FireFragmentComplete(fragment, count, cancel);
+    }
+  }
+
+  public virtual void FireResourceList(string id, string name, string path, string description, int type, string createdTime, string modifiedTime, long size, string eTag, bool deleted) {
+    if (events != null) {
+      events.FireResourceList(id, name, path, description, type, createdTime, modifiedTime, size, eTag, deleted);
+    }
+  }
+}
+}

@@ -1,0 +1,1601 @@
+using System;
+
+namespace CloudStorage {
+  internal class DropboxApiClient : TreeNodeBase, IDropboxComponent, IBlobSettings, IBlobEvents {
+    private AccountData account = new AccountData();
+    private bool allowCopySharedFolders;
+    private ObjectList requestHeaders = new ObjectList();
+    private ObjectList resources = new ObjectList();
+    private bool allowFolderDownloads;
+    private bool allowOwnershipTransfers;
+    private int createLinkVisibility;
+    private int downloadType;
+    private bool includeDeleted;
+    private bool includeMounted;
+    private int listRevisionsMode;
+    private int maxResults;
+    private int maxRevisionResults;
+    private int maxSearchResults;
+    private bool muteFileUploads;
+    private bool permanentlyDelete;
+    private ObjectList sharedLinks = new ObjectList();
+    private bool recurseSubfolders;
+    private bool renameIfExists;
+    private int searchMode;
+    private bool searchFilenameOnly;
+    private int thumbnailFormat;
+    private int thumbnailMode;
+    private int thumbnailSize;
+    private TextBuffer requestBody = new TextBuffer();
+    private TextBuffer listCursor = new TextBuffer();
+    private TextBuffer createLinkExpiration = new TextBuffer();
+    private TextBuffer createLinkPassword = new TextBuffer();
+    private TextBuffer dateFormat = new TextBuffer();
+    private TextBuffer revisionId = new TextBuffer();
+    private TextBuffer changeMarker = new TextBuffer();
+    private ByteBuffer uploadContent = new ByteBuffer();
+    private TextBuffer folderCursor = new TextBuffer();
+    private TextBuffer fileCategories = new TextBuffer();
+    private TextBuffer fileExtensions = new TextBuffer();
+    private TextBuffer searchCursor = new TextBuffer();
+    private TextBuffer sharedLinksCursor = new TextBuffer();
+    private TextBuffer clientModifiedTime = new TextBuffer();
+    private TextBuffer uploadSessionId = new TextBuffer();
+    private OAuthClient2 oauth;
+    private IDropboxComponent eventSink = null;
+    private bool omitAuthorization;
+    private bool omitContentType;
+    private bool skipQueryParameters;
+    private int lastListOperation;
+
+    public DropboxApiClient(object owner, object settings) :
+      base(owner, settings) {
+      if (owner is IDropboxComponent) eventSink = (IDropboxComponent)owner;
+
+      oauth = new OAuthClient2(null, settings, this);
+      oauth.ConfigureParams("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
+
+      ResetState();
+    }
+
+    private void ResetState() {
+      allowCopySharedFolders = false;
+      allowFolderDownloads = false;
+      allowOwnershipTransfers = false;
+      createLinkVisibility = 0;
+      downloadType = 0;
+      omitAuthorization = false;
+      omitContentType = false;
+      skipQueryParameters = false;
+
+      includeDeleted = false;
+      includeMounted = true;
+      lastListOperation = -1;
+      listRevisionsMode = 0;
+      maxResults = -1;
+      maxRevisionResults = -1;
+      maxSearchResults = -1;
+      muteFileUploads = false;
+      permanentlyDelete = false;
+      recurseSubfolders = false;
+      renameIfExists = false;
+      searchMode = 0;
+      searchFilenameOnly = false;
+      thumbnailFormat = 0;
+      thumbnailMode = 0;
+      thumbnailSize = 1;
+      er("application/json");
+
+      account.x();
+      listCursor.n();
+      createLinkExpiration.n();
+      createLinkPassword.n();
+      dateFormat.n();
+      revisionId.n();
+      changeMarker.n();
+      requestHeaders.Clear();
+      resources.Clear();
+      uploadContent.q();
+      folderCursor.n();
+      fileCategories.n();
+      fileExtensions.n();
+      searchCursor.n();
+      sharedLinks.Clear();
+      sharedLinksCursor.n();
+      clientModifiedTime.n();
+      uploadSessionId.n();
+      requestBody.n();
+      oauth.ConfigureParams("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
+    }
+
+    public AccountData GetAccountInfo() {
+      return account;
+    }
+
+    public override void SetRequestBody(string value) {
+      requestBody.I(value);
+      base.SetRequestBody(value);
+    }
+
+    public override string GetRequestBody() {
+      return requestBody.M();
+    }
+
+    public string GetListCursor() {
+      return listCursor.M();
+    }
+
+    public void SetListCursor(string value) {
+      // Setting a non-empty list cursor clears the change marker, and SetChangeMarker clears the
+      // list cursor in turn, so at most one of the two is ever non-empty. ListResources relies on
+      // that when it picks which cursor to continue from.
+      if (I(value) > 0 && I(ResetHeaderWriter()) > 0) {
+        SetChangeMarker("");
+      }
+      listCursor.I(value);
+    }
+
+    public int GetCreateLinkVisibility() {
+      return createLinkVisibility;
+    }
+
+    public void SetCreateLinkVisibility(int value) {
+      if (value < 0 || value > 2) throw new ServiceException(202, "CreateLinkVisibility must be set to 0, 1, or 2.");
+      createLinkVisibility = value;
+    }
+
+    public int ChildNodes() {
+      return downloadType;
+    }
+
+    public void SetDownloadType(int value) {
+      if (value < 0 || value > 2) throw new ServiceException(202, "DownloadType must be set to 0, 1, or 2.");
+      downloadType = value;
+    }
+
+    public string GetRevisionId() {
+      return revisionId.M();
+    }
+
+    public void HasPath(string value) {
+      if (I(value) > 0 && !IsRevision(value)) throw new ServiceException(202, "Invalid revision Id, must start with \"rev:\".");
+      revisionId.I(value);
+    }
+
+    public int GetListRevisionsMode() {
+      return listRevisionsMode;
+    }
+
+    public void SetListRevisionsMode(int value) {
+      if (value < 0 || value > 2) throw new ServiceException(202, "ListRevisionsMode must be set to 0, 1, or 2.");
+      listRevisionsMode = value;
+    }
+
+    public int GetMaxResults() {
+      return maxResults;
+    }
+
+    public void SetMaxResults(int value) {
+      if (!(value == -1 || value >= 1) || value > 2000) throw new ServiceException(202, "Valid values for MaxResults are -1 or 1-2000 (inclusive).");
+      maxResults = value;
+    }
+
+    public int ParentNode() {
+      return maxRevisionResults;
+    }
+
+    public void SetMaxRevisionResults(int value) {
+      if (!(value == -1 || value >= 1) || value > 100) throw new ServiceException(202, "Valid values for MaxRevisionResults are -1 or 1-100 (inclusive).");
+      maxRevisionResults = value;
+    }
+
+    public int GetMaxSearchResults() {
+      return maxSearchResults;
+    }
+
+    public void SetMaxSearchResults(int value) {
+      if (!(value == -1 || value >= 1) || value > 1000) throw new ServiceException(202, "Valid values for MaxSearchResults are -1 or 1-1000 (inclusive).");
+      maxSearchResults = value;
+    }
+
+    public string ResetHeaderWriter() {
+      return changeMarker.M();
+    }
+
+    public void SetChangeMarker(string value) {
+      // Mirror of SetListCursor: a non-empty marker empties the list cursor. The inner
+      // SetListCursor("") does not recurse back, because its own guard needs a non-empty value.
+      if (I(value) > 0 && I(GetListCursor()) > 0) {
+        SetListCursor("");
+      }
+      changeMarker.I(value);
+    }
+
+    public ObjectList GetRequestHeaders() {
+      return requestHeaders;
+    }
+
+    public bool GetRenameIfExists() {
+      return renameIfExists;
+    }
+
+    public void SetRenameIfExists(bool value) {
+      renameIfExists = value;
+    }
+
+    public byte[] ResetContentWriter() {
+      return uploadContent.v();
+    }
+
+    public void SetUploadContent(byte[] value) {
+      uploadContent.C(value);
+    }
+
+    public string GetFolderCursor() {
+      return folderCursor.M();
+    }
+
+    public void SetFolderCursor(string value) {
+      folderCursor.I(value);
+    }
+
+    public ObjectList GetResourceResults() {
+      return resources;
+    }
+
+    public string GetFileCategories() {
+      return fileCategories.M();
+    }
+
+    public void SetFileCategories(string value) {
+      fileCategories.I(value);
+    }
+
+    public string GetFileExtensions() {
+      return fileExtensions.M();
+    }
+
+    public void SetFileExtensions(string value) {
+      fileExtensions.I(value);
+    }
+
+    public int GetSearchMode() {
+      return searchMode;
+    }
+
+    public void SetSearchMode(int value) {
+      if (value < 0 || value > 1) throw new ServiceException(202, "SearchMode must be set to 0 or 1.");
+      searchMode = value;
+    }
+
+    public string GetSearchCursor() {
+      return searchCursor.M();
+    }
+
+    public void SetSearchCursor(string value) {
+      searchCursor.I(value);
+    }
+
+    public bool GetSearchFilenameOnly() {
+      return searchFilenameOnly;
+    }
+
+    public void SetSearchFilenameOnly(bool value) {
+      searchFilenameOnly = value;
+    }
+
+    public string GetSharedLinksCursor() {
+      return sharedLinksCursor.M();
+    }
+
+    public void SetSharedLinksCursor(string value) {
+      sharedLinksCursor.I(value);
+    }
+
+    public ObjectList GetSharedLinkResults() {
+      return sharedLinks;
+    }
+
+    public int GetThumbnailFormat() {
+      return thumbnailFormat;
+    }
+
+    public void SetThumbnailFormat(int value) {
+      if (value < 0 || value > 1) throw new ServiceException(202, "ThumbnailFormat must be set to 0 or 1");
+      thumbnailFormat = value;
+    }
+
+    public int GetThumbnailMode() {
+      return thumbnailMode;
+    }
+
+    public void SetThumbnailMode(int value) {
+      if (value < 0 || value > 2) throw new ServiceException(202, "ThumbnailMode must be set to 0, 1, or 2.");
+      thumbnailMode = value;
+    }
+
+    public int GetThumbnailSize() {
+      return thumbnailSize;
+    }
+
+    public void SetThumbnailSize(int value) {
+      if (value < 0 || value > 8) throw new ServiceException(202, "ThumbnailSize must be set to a value in the range 0-8 (inclusive).");
+      thumbnailSize = value;
+    }
+
+    public string GetUploadSessionId() {
+      return uploadSessionId.M();
+    }
+
+    public void SetUploadSessionId(string value) {
+      uploadSessionId.I(value);
+    }
+
+    public ClientProfile GetOAuthState() {
+      return oauth.GetParameters();
+    }
+
+    public override void ResetRequest() {
+      base.ResetRequest();
+      ResetState();
+    }
+
+    protected internal override string GetOrSetProperty(ConfigLine setting) {
+      if (setting.l("AccountHomeNamespace") && setting.p()) {
+        return account.K();
+      } else if (setting.l("AccountHomePath") && setting.p()) {
+        return account.a();
+      } else if (setting.l("AccountRootNamespace") && setting.p()) {
+        return account.n();
+      } else if (setting.l("AllowCopySharedFolders")) {
+        if (setting.p()) return allowCopySharedFolders ? "True" : "False";
+        allowCopySharedFolders = setting.g();
+      } else if (setting.l("AllowFolderDownloads")) {
+        if (setting.p()) return allowFolderDownloads ? "True" : "False";
+        allowFolderDownloads = setting.g();
+      } else if (setting.l("AllowOwnershipTransfers")) {
+        if (setting.p()) return allowOwnershipTransfers ? "True" : "False";
+        allowOwnershipTransfers = setting.g();
+      } else if (setting.l("ClientModifiedTime")) {
+        if (setting.p()) return clientModifiedTime.M();
+        clientModifiedTime.I(setting.e());
+      } else if (setting.l("CreateLinkExpiration")) {
+        if (setting.p()) return createLinkExpiration.M();
+        createLinkExpiration.I(setting.e());
+      } else if (setting.l("CreateLinkPassword")) {
+        if (setting.p()) return createLinkPassword.M();
+        createLinkPassword.I(setting.e());
+      } else if (setting.l("CreateLinkVisibility")) {
+        if (setting.p()) return GetCreateLinkVisibility().ToString() ?? "";
+        SetCreateLinkVisibility(setting.W());
+      } else if (setting.l("DateFormat")) {
+        if (setting.p()) return dateFormat.M();
+        dateFormat.I(setting.e());
+      } else if (setting.l("IfRevision")) {
+        if (setting.p()) return GetRevisionId();
+        HasPath(setting.e());
+      } else if (setting.l("IncludeDeleted")) {
+        if (setting.p()) return includeDeleted ? "True" : "False";
+        includeDeleted = setting.g();
+      } else if (setting.l("IncludeMounted")) {
+        if (setting.p()) return includeMounted ? "True" : "False";
+        includeMounted = setting.g();
+      } else if (setting.l("ListRevisionsMode")) {
+        if (setting.p()) return GetListRevisionsMode().ToString() ?? "";
+        SetListRevisionsMode(setting.W());
+      } else if (setting.l("MaxResults")) {
+        if (setting.p()) return GetMaxResults().ToString() ?? "";
+        SetMaxResults(setting.W());
+      } else if (setting.l("MaxRevisionResults")) {
+        if (setting.p()) return ParentNode().ToString() ?? "";
+        SetMaxRevisionResults(setting.W());
+      } else if (setting.l("MaxSearchResults")) {
+        if (setting.p()) return GetMaxSearchResults().ToString() ?? "";
+        SetMaxSearchResults(setting.W());
+      } else if (setting.l("MuteFileUploads")) {
+        if (setting.p()) return muteFileUploads ? "True" : "False";
+        muteFileUploads = setting.g();
+      } else if (setting.l("PermanentlyDelete")) {
+        if (setting.p()) return permanentlyDelete ? "True" : "False";
+        permanentlyDelete = setting.g();
+      } else if (setting.l("RecurseSubfolders")) {
+        if (setting.p()) return recurseSubfolders ? "True" : "False";
+        recurseSubfolders = setting.g();
+      } else if (setting.l("RenameIfExists")) {
+        if (setting.p()) return GetRenameIfExists() ? "True" : "False";
+        SetRenameIfExists(setting.g());
+      } else if (setting.l("ThumbnailFormat")) {
+        if (setting.p()) return GetThumbnailFormat().ToString() ?? "";
+        SetThumbnailFormat(setting.W());
+      } else if (setting.l("ThumbnailMode")) {
+        if (setting.p()) return GetThumbnailMode().ToString() ?? "";
+        SetThumbnailMode(setting.W());
+      } else if (setting.l("ThumbnailSize")) {
+        if (setting.p()) return GetThumbnailSize().ToString() ?? "";
+        SetThumbnailSize(setting.W());
+      } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
+        return oauth.ProcessSetting(setting);
+      } else if (setting.l("LogLevel")) {
+        if (setting.p()) return base.GetOrSetProperty(setting);
+        oauth.ProcessSetting(setting);
+        return base.GetOrSetProperty(setting);
+      } else return base.GetOrSetProperty(setting);
+
+      return "";
+    }
+
+    public void AddRequestHeader(string name, string value) {
+      Aj(requestHeaders, name, value, false);
+    }
+
+    public void RefreshOAuthToken() {
+      oauth.FetchAccessToken(true);
+      base.SetRequestBody(oauth.GetAccessToken());
+    }
+
+    public string CopyResource(string fromResource, string toResource) {
+      var fromPath = new TextBuffer();
+      var toPath = new TextBuffer();
+      NormalizeResourcePath("FromResource", fromResource, true, false, true, false, false, fromPath);
+      NormalizeResourcePath("ToResourcePath", toResource, true, true, renameIfExists, false, false, toPath);
+      CopyOrMove(fromPath.M(), toPath.M(), true);
+      SetPath("/json/metadata/id");
+      return NodeText();
+    }
+
+    public string CreateFolder(string folderPath) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("NewFolderPath", folderPath, true, true, false, false, false, path);
+      ResolveIdPath(path);
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path.M());
+      WriteBool("autorename", renameIfExists);
+      HeaderWriter.jR();
+      a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.I());
+      SetPath("/json/metadata/id");
+      return NodeText();
+    }
+
+    public string CreateSharedLink(string resource) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("Resource", resource, true, true, true, false, false, path);
+
+      // Password visibility requires a password before any request is sent. For other visibilities
+      // the password field is written empty.
+      if (createLinkVisibility == 2 && createLinkPassword.T() == 0) throw new ServiceException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
+
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path.M());
+      HeaderWriter.K("settings");
+      HeaderWriter.jf();
+
+      VisibilityToString(createLinkVisibility, path);
+      WriteRaw("requested_visibility", path.M());
+      path.I(createLinkVisibility == 2 ? createLinkPassword.M() : "");
+      WriteStringField("link_password", path.M(), 2);
+      WriteStringField("expires", createLinkExpiration.M(), 2);
+      HeaderWriter.jR();
+      HeaderWriter.jR();
+      a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.I());
+      SetPath("/json/url");
+      return NodeText();
+    }
+
+    public void DeleteResource(string resource) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("Resource", resource, true, true, true, false, false, path);
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path.M());
+      WriteStringField("parent_rev", revisionId.M(), 2);
+      HeaderWriter.jR();
+      a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.I());
+    }
+
+    public void DownloadResource(string resource) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("Resource", resource, true, true, true, true, false, path);
+      var metadata = new ResourceMetadata();
+      GetCachedMetadata(path.M(), metadata);
+      // A folder is downloaded as a zip, and only when AllowFolderDownloads is set. A file with an
+      // export format is fetched from the export endpoint.
+      var isFolder = metadata.XX() == 1;
+      if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
+      var isExport = (!isFolder && I(metadata.a()) > 0);
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path.M());
+      if (!isFolder && downloadType == 1) {
+        ThumbnailFormatToString(thumbnailFormat, path);
+        WriteRaw("format", path.M());
+        ThumbnailModeToString(thumbnailMode, path);
+        WriteRaw("mode", path.M());
+        ThumbnailSizeToString(thumbnailSize, path);
+        WriteRaw("size", path.M());
+      }
+      HeaderWriter.jR();
+      Jm("arg", HeaderWriter.I());
+      if (isFolder) {
+        DownloadFrom("https://content.dropboxapi.com/2/files/download_zip", false);
+      }
+      else {
+        // For exports written to a local file, the export extension is appended when the file name
+        // does not already end with it. The comparison is made on copies passed through o().
+        if (isExport && rcq.v() > 0 && rcx == null) {
+          var extension = new TextBuffer();
+          var localFile = new TextBuffer();
+          extension.I(".");
+          extension.v(metadata.a());
+          extension.o();
+          localFile.I(rcq.a());
+          localFile.o();
+          if (!localFile.ee(extension.M())) {
+            rcq.U(".");
+            rcq.U(metadata.a());
+            Pu(rcq);
+          }
+        }
+        switch (downloadType) {
+          case 0:
+            // Only a plain file download is passed to DownloadFrom as direct. Export, thumbnail,
+            // preview and zip downloads are not.
+            DownloadFrom(isExport ? "https://content.dropboxapi.com/2/files/export" : "https://content.dropboxapi.com/2/files/download", !isExport);
+            break;
+          case 1:
+            DownloadFrom("https://content.dropboxapi.com/2/files/get_thumbnail", false);
+            break;
+          case 2:
+            DownloadFrom("https://content.dropboxapi.com/2/files/get_preview", false);
+            break;
+        }
+      }
+    }
+
+    public void LoadAccountAndSpace() {
+      try {
+        N = true;
+        mR();
+        account.x();
+        omitContentType = true;
+        a("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
+        ParseAccount(account);
+        omitContentType = true;
+        a("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
+        ParseSpaceUsage(account);
+      }
+      finally {
+        N = false;
+      }
+    }
+
+    public void ListFolder(string folder) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
+      var url = new TextBuffer();
+      url.I("https://api.dropboxapi.com/2/files/list_folder");
+      // Asks only for a cursor, with no entries. That cursor becomes the change marker used by
+      // WaitForChanges and by later listings.
+      url.v("/get_latest_cursor");
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path.M());
+      WriteBool("recursive", recurseSubfolders);
+      WriteBool("include_deleted", includeDeleted);
+      WriteBool("include_mounted_folders", includeMounted);
+      if (maxResults > 0) {
+        WriteInt("limit", maxResults);
+      }
+      HeaderWriter.jR();
+      a(url.M(), 2, HeaderWriter.I());
+      // Setting the marker also clears any list cursor left by an earlier paged listing.
+      SetChangeMarker(PathExists("/json/cursor") ? NodeText() : "");
+    }
+
+    public void ListResourceMetadata(string resource) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("Resource", resource, true, true, true, true, false, path);
+      var metadata = new ResourceMetadata();
+      GetMetadata(path.M(), metadata);
+      resources.Clear();
+      resources.Add(metadata);
+      FireResourceList(metadata.H(), metadata.I(), metadata.r(), metadata.XX(), metadata.Y(), metadata.Xl(), metadata.C(), metadata.n(), metadata.o(), metadata.F());
+    }
+
+    public void ListFolderPage(string folder) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
+      ListResources(0, path.M(), "");
+    }
+
+    public void ContinueListFolder(string folder) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
+      ListResources(1, path.M(), "");
+    }
+
+    public void ListRevisions(string file) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("FileResource", file, true, true, true, false, false, path);
+      ListResources(2, path.M(), "");
+    }
+
+    public void ListSharedLinks(string resource) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("Resource", resource, true, true, true, false, true, path);
+      base.ResetHeaderWriter();
+      if (sharedLinksCursor.T() > 0) {
+        HeaderWriter.jf();
+        WriteRaw("cursor", sharedLinksCursor.M());
+        HeaderWriter.jR();
+      }
+      else if (path.T() > 0) {
+        HeaderWriter.jf();
+        WriteRaw("path", path.M());
+        HeaderWriter.jR();
+      }
+      else {
+        omitContentType = true;
+      }
+      a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.I());
+      // Results accumulate only while the previous call succeeded and a shared link cursor is set.
+      if (base.m == false || sharedLinksCursor.T() == 0) {
+        sharedLinks.Clear();
+      }
+      ParseSharedLinks();
+      SetSharedLinksCursor(!(PathExists("/json/has_more") && IsTrue() && PathExists("/json/cursor")) ? "" : NodeText());
+    }
+
+    public void MoveResource(string fromResource, string toResource) {
+      var fromPath = new TextBuffer();
+      var toPath = new TextBuffer();
+      NormalizeResourcePath("FromResource", fromResource, true, false, true, false, false, fromPath);
+      NormalizeResourcePath("ToResourcePath", toResource, true, true, renameIfExists, false, false, toPath);
+      CopyOrMove(fromPath.M(), toPath.M(), false);
+    }
+
+    public string RestoreRevision(string revision, string toResource) {
+      var revisionValue = new TextBuffer();
+      var toPath = new TextBuffer();
+      NormalizeResourcePath("Revision", revision, false, false, false, true, false, revisionValue);
+      NormalizeResourcePath("ToResourcePath", toResource, true, false, false, false, false, toPath);
+      // This drops the four-character "rev:" prefix that the checks require, because the restore
+      // call takes the bare revision.
+      revisionValue.C(4);
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("rev", revisionValue.M());
+      WriteRaw("path", toPath.M());
+      HeaderWriter.jR();
+      a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.I());
+      SetPath("/json/id");
+      return NodeText();
+    }
+
+    public void RevokeSharedLink(string sharedLink) {
+      JB(sharedLink, "Invalid value provided for SharedLink.");
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("url", sharedLink);
+      HeaderWriter.jR();
+      AL("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.I(), false);
+    }
+
+    public void SearchResources(string folder, string query) {
+      var path = new TextBuffer();
+      NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
+      ListResources(3, path.M(), query);
+    }
+
+    public void SendRequest(string httpMethod, string requestPath, string body) {
+      var method = Y(httpMethod, 2);
+      if (method != 1 && method != 2) throw new ServiceException(202, "HttpMethod must be GET or POST.");
+      if (I(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
+
+      var url = new TextBuffer();
+      url.I("https://api.dropboxapi.com/2");
+      // A leading "/" is added when the request path does not start with one.
+      if (!(requestPath[0] == '/')) {
+        url.K('/');
+      }
+      url.v(requestPath);
+      // A request without a body omits the content type.
+      if (I(body) == 0) omitContentType = true;
+      H(false, -1L, false);
+      AL(url.M(), method, body, false);
+      W(uploadContent, false);
+      if (IsJsonContent()) {
+        var response = new TextBuffer();
+        eb(response);
+        PV(response);
+      }
+    }
+
+    public string UploadFile(string resource) {
+      var mode = new TextBuffer();
+      // An IfRevision value selects update mode, which takes precedence over overwrite or add. Ids
+      // are accepted for the target only when the mode is not add.
+      if (revisionId.T() > 0) {
+        mode.I("update");
+      }
+      else if (renameIfExists == false && rcr) {
+        mode.I("overwrite");
+      }
+      else {
+        mode.I("add");
+      }
+      var path = new TextBuffer();
+      NormalizeResourcePath("NewFileResource", resource, true, true, !mode.Z("add"), false, false, path);
+      UploadResource(path.M(), mode.M());
+      SetPath("/json/id");
+      return NodeText();
+    }
+
+    public bool WaitForChanges(int timeout) {
+      // The accepted range of 30 to 480 seconds is enforced here, before any request is sent.
+      if (timeout < 30 || timeout > 480) throw new ServiceException(202, "Timeout must be a value in the range 30-480 (inclusive).");
+      if (changeMarker.T() == 0) throw new ServiceException(202, "NextChangeMarker must be populated before calling this method.");
+
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("cursor", changeMarker.M());
+      WriteInt("timeout", timeout);
+      HeaderWriter.jR();
+      var changed = false;
+      var previousTimeout = ((ITimeoutSettings)this).C();
+      try {
+        // The timeout is raised 90 seconds above the long-poll timeout so the local request does
+        // not give up before the server answers. For example, a timeout of 120 waits up to 210
+        // seconds. The earlier value is restored in the finally block even if the request fails.
+        VE(timeout + 90);
+        // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
+        // this one request only.
+        omitAuthorization = true;
+        a("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.I());
+        changed = (PathExists("/json/changes") && IsTrue());
+      }
+      finally {
+        VE(previousTimeout);
+      }
+      return changed;
+    }
+
+    private void BuildUploadArgs(string path, string mode, long length, TextBuffer result) {
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
+      // after the fields closes the extra commit object.
+      if (length > 0L && rcv) {
+        if (uploadSessionId.T() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
+
+        HeaderWriter.K("cursor");
+        HeaderWriter.jf();
+        WriteRaw("session_id", uploadSessionId.M());
+        WriteLong("offset", length);
+        HeaderWriter.jR();
+        HeaderWriter.K("commit");
+        HeaderWriter.jf();
+      }
+      WriteRaw("path", path);
+      // The update mode has to be an object that carries the revision to update from. The add and
+      // overwrite modes are sent as plain strings.
+      if (v(mode, "update") == 0) {
+        HeaderWriter.K("mode");
+        HeaderWriter.jf();
+        WriteRaw(".tag", mode);
+        WriteRaw("update", revisionId.M());
+        HeaderWriter.jR();
+      }
+      else {
+        WriteRaw("mode", mode);
+      }
+      WriteBool("autorename", renameIfExists);
+      // When DateFormat is set, the client modified time is converted from it to the server's UTC
+      // format. If either value is empty, the time is passed through unchanged.
+      WriteStringField("client_modified", ConvertDate(clientModifiedTime.M(), dateFormat.M(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
+      WriteBool("mute", muteFileUploads);
+      HeaderWriter.jR();
+      if (length > 0L && rcv) {
+        HeaderWriter.jR();
+      }
+      result.I(HeaderWriter.I());
+    }
+
+    private void NormalizeResourcePath(string parameterName, string value, bool allowPath, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer result) {
+      var text = new TextBuffer();
+      text.I(value);
+      // One trailing slash is removed first, so "/a/b/" is treated as "/a/b".
+      if (text.T() > 0 && text.eI(text.T() - 1) == '/') {
+        text.T(0, text.T() - 1);
+      }
+      // The empty value, id path, bare id and revision forms are accepted exactly as given. A
+      // plain path gets a leading "/" added and must then pass IsValidPath.
+      if ((allowEmpty && text.T() == 0) || (allowIdPath && IsIdPath(text.M())) || (allowId && IsId(text.M())) || (allowRevision && IsRevision(text.M()))) {
+        result.I(text.M());
+        return;
+      }
+      if (allowPath && text.T() > 0) {
+        if (!(text.eI(0) == '/')) {
+          result.I("/");
+        }
+        result.v(text.M());
+        if (IsValidPath(result.M())) return;
+        result.n();
+      }
+
+      text.K("Invalid value \"%s\" provided for the '%s' parameter.", value, parameterName);
+      throw new ServiceException(604, text.M());
+    }
+
+    private void CopyOrMove(string fromPath, string toPath, bool copy) {
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("from_path", fromPath);
+      WriteRaw("to_path", toPath);
+      WriteBool("autorename", renameIfExists);
+      WriteBool((copy ? "allow_shared_folder" : "allow_ownership_transfer"), (copy ? allowCopySharedFolders : allowOwnershipTransfers));
+      HeaderWriter.jR();
+
+      a((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.I());
+    }
+
+    private void DownloadFrom(string url, bool directDownload) {
+      var headers = new TextBuffer();
+      var originalHeaders = new TextBuffer();
+      try {
+        eJ(directDownload);
+        // When resuming from a non-zero offset, an open-ended Range header is added. For example,
+        // offset 1000 sends "Range: bytes=1000-". The original headers are restored afterwards.
+        if (rct > 0L) {
+          headers.I(iY());
+          originalHeaders.I(iY());
+          if (headers.T() > 0 && !headers.ee("\r\n")) {
+            headers.v("\r\n");
+          }
+          headers.v("Range: bytes=");
+          headers.o(rct);
+          headers.v("-\r\n");
+          QG(headers.M());
+        }
+        omitContentType = true;
+        eu(directDownload);
+        AL(url, 2, "", false);
+      }
+      finally {
+        QG(originalHeaders.M());
+        mA();
+      }
+      W(uploadContent, directDownload);
+    }
+
+    private ResourceMetadata FindCachedResource(string path) {
+      if (I(path) == 0) return null;
+
+      var index = 0;
+      while (index < resources.Count) {
+        var resource = (ResourceMetadata)resources[index];
+        // A cached entry matches on its id, its lowercase path (compared with r) or its revision.
+        // A hit avoids a get_metadata round trip before a download.
+        if (!(v(path, resource.H()) != 0 && r(path, resource.r()) != 0) || v(path, resource.n()) == 0) return resource;
+
+        index++;
+      }
+      return null;
+    }
+
+    private void GetCachedMetadata(string path, ResourceMetadata result) {
+      var cached = FindCachedResource(path);
+      if (cached != null) {
+        result.PX(cached);
+      }
+      else {
+        GetMetadata(path, result);
+      }
+    }
+
+    private string ConvertDate(string value, string fromFormat, string toFormat) {
+      if (I(value) == 0 || I(fromFormat) == 0 || I(toFormat) == 0) return value;
+
+      var date = new DateValue(value, fromFormat);
+      return date.FormatUtc(toFormat);
+    }
+
+    private int ParseAccountType(string value) {
+      if (v(value, "basic") == 0) return 0;
+
+      if (v(value, "pro") == 0) return 1;
+
+      return 2;
+    }
+
+    private int ParseVisibility(string value) {
+      if (v(value, "public") == 0) return 0;
+
+      if (v(value, "team_only") == 0) return 1;
+
+      if (v(value, "password") == 0) return 2;
+
+      if (v(value, "team_and_password") == 0) return 3;
+
+      return 4;
+    }
+
+    private void VisibilityToString(int visibility, TextBuffer result) {
+      switch (visibility) {
+        case 1:
+          result.I("team_only");
+          break;
+        case 2:
+          result.I("password");
+          break;
+        case 3:
+          result.I("team_and_password");
+          break;
+        case 4:
+          result.I("shared_folder_only");
+          break;
+        default:
+          result.I("public");
+          break;
+      }
+    }
+
+    private void RevisionsModeToString(int mode, TextBuffer result) {
+      if (mode == 1) {
+        result.I("path");
+      }
+      else if (mode == 2) {
+        result.I("id");
+      }
+      else throw new ServiceException(508, "Invalid list revisions mode.");
+    }
+
+    private void SearchModeToString(int mode, TextBuffer result) {
+      if (mode == 1) result.I("deleted");
+
+      else result.I("active");
+    }
+
+    protected internal void GetMetadata(string path, ResourceMetadata result) {
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      WriteRaw("path", path);
+      WriteBool("include_deleted", includeDeleted);
+      HeaderWriter.jR();
+      a("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.I());
+      ParseResource("/json", result);
+    }
+
+    private void ThumbnailFormatToString(int format, TextBuffer result) {
+      if (format == 1) result.I("png");
+
+      else result.I("jpeg");
+    }
+
+    private void ThumbnailModeToString(int mode, TextBuffer result) {
+      switch (mode) {
+        case 1:
+          result.I("bestfit");
+          break;
+        case 2:
+          result.I("fitone_bestfit");
+          break;
+        default:
+          result.I("strict");
+          break;
+      }
+    }
+
+    private void ThumbnailSizeToString(int size, TextBuffer result) {
+      switch (size) {
+        case 0:
+          result.I("w32h32");
+          break;
+        case 2:
+          result.I("w128h128");
+          break;
+        case 3:
+          result.I("w256h256");
+          break;
+        case 4:
+          result.I("w480h320");
+          break;
+        case 5:
+          result.I("w640h480");
+          break;
+        case 6:
+          result.I("w960h640");
+          break;
+        case 7:
+          result.I("w1024h768");
+          break;
+        case 8:
+          result.I("w2048h1536");
+          break;
+        default:
+          result.I("w64h64");
+          break;
+      }
+    }
+
+    private bool IsValidPath(string path) {
+      var length = I(path);
+      // A valid path is either empty or longer than "/", starts with "/", and contains no "id:".
+      return length == 0 || (length > 1 && Y("/", path, 1) == 0 && !path.Contains("id:"));
+    }
+
+    private bool IsIdPath(string path) {
+      // An id path is an "id:" value with a "/" after it. IndexOf starts at 4, so a slash at index
+      // 3 does not count.
+      return I(path) > 6 && Y("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
+    }
+
+    private bool IsId(string path) {
+      return I(path) > 3 && Y("id:", path, 3) == 0 && path.IndexOf('/') == -1;
+    }
+
+    private bool IsRevision(string value) {
+      return I(value) > 4 && Y("rev:", value, 4) == 0;
+    }
+
+    private void ListResources(int operation, string path, string query) {
+      var url = new TextBuffer();
+      var value = new TextBuffer();
+      var continuing = false;
+      base.ResetHeaderWriter();
+      HeaderWriter.jf();
+      switch (operation) {
+        case 0:
+        case 1:
+          var cursor = new TextBuffer();
+          if (operation == 1) {
+            continuing = (folderCursor.T() > 0);
+            cursor.eG(folderCursor);
+          }
+          else {
+            continuing = (listCursor.T() > 0);
+            // With no list cursor, the change marker is used as the cursor. A marker left by
+            // ListFolder or by a finished listing therefore makes the next call return only the
+            // changes since then instead of listing from the start.
+            cursor.eG(continuing == false ? changeMarker : listCursor);
+          }
+          url.I("https://api.dropboxapi.com/2/files/list_folder");
+          if (cursor.T() > 0) {
+            url.v("/continue");
+            WriteRaw("cursor", cursor.M());
+          }
+          else {
+            WriteRaw("path", path);
+            WriteBool("recursive", recurseSubfolders);
+            WriteBool("include_deleted", includeDeleted);
+            WriteBool("include_mounted_folders", includeMounted);
+            if (maxResults > 0) {
+              WriteInt("limit", maxResults);
+            }
+          }
+          break;
+        case 2:
+          // A mode of 0 means automatic: a bare "id:" value is listed by id and anything else by
+          // path.
+          var mode = ((listRevisionsMode != 0) ? listRevisionsMode : (IsId(path) ? 2 : 1));
+          url.I("https://api.dropboxapi.com/2/files/list_revisions");
+          RevisionsModeToString(mode, value);
+          WriteRaw("path", path);
+          WriteRaw("mode", value.M());
+          if (maxRevisionResults > 0) {
+            WriteInt("limit", maxRevisionResults);
+          }
+          break;
+        case 3:
+          if (searchCursor.T() > 0) {
+            continuing = true;
+            url.I("https://api.dropboxapi.com/2/files/search/continue_v2");
+            WriteRaw("cursor", searchCursor.M());
+          }
+          else {
+            var items = new StringList();
+            url.I("https://api.dropboxapi.com/2/files/search_v2");
+            WriteRaw("query", query);
+            HeaderWriter.K("options");
+            HeaderWriter.jf();
+            WriteStringField("path", path, 2);
+            SearchModeToString(searchMode, value);
+            WriteRaw("file_status", value.M());
+            WriteBool("filename_only", searchFilenameOnly);
+            J(fileCategories.M(), ",", items);
+            WriteArrayIfAny("file_categories", items, 2);
+            J(fileExtensions.M(), ",", items);
+            WriteArrayIfAny("file_extensions", items, 2);
+            if (maxSearchResults > 0) {
+              WriteInt("max_results", maxSearchResults);
+            }
+            HeaderWriter.jR();
+          }
+          break;
+      }
+      HeaderWriter.jR();
+      a(url.M(), 2, HeaderWriter.I());
+      // Results are cleared unless this is a continuation of the same operation as the previous
+      // call, so pages accumulate only while paging one kind of listing. For example, a folder
+      // page followed by a search never mixes the two result sets.
+      if (!(base.m && lastListOperation == operation) || !continuing) {
+        resources.Clear();
+      }
+      ParseResources();
+      // Revision listings (operation 2) have no cursor, so none is stored.
+      if (!(operation == 2)) {
+        var hasMore = (PathExists("/json/has_more") && IsTrue());
+        switch (operation) {
+          case 0:
+            // When has_more is set, the cursor becomes the list cursor and the change marker is
+            // emptied. When the listing is complete, the same cursor becomes the change marker
+            // instead. Because of the mutual clearing in the setters, the order of these two calls
+            // matters.
+            SetListCursor(!(hasMore && PathExists("/json/cursor")) ? "" : NodeText());
+            SetChangeMarker(!(!hasMore && PathExists("/json/cursor")) ? "" : NodeText());
+            break;
+          case 1:
+            SetFolderCursor(!(hasMore && PathExists("/json/cursor")) ? "" : NodeText());
+            break;
+          case 3:
+            SetSearchCursor(!(hasMore && PathExists("/json/cursor")) ? "" : NodeText());
+            break;
+        }
+      }
+      lastListOperation = operation;
+    }
+
+    private void ParseAccount(AccountData target) {
+      if (PathExists("/json/country")) {
+        target.U(NodeText());
+      }
+      if (PathExists("/json/name/display_name")) {
+        target.b(NodeText());
+      }
+      if (PathExists("/json/email")) {
+        target.T(NodeText());
+      }
+      if (PathExists("/json/name/given_name")) {
+        target.l(NodeText());
+      }
+      if (PathExists("/json/root_info/home_path")) {
+        target.v(NodeText());
+      }
+      if (PathExists("/json/root_info/home_namespace_id")) {
+        target.r(NodeText());
+      }
+      if (PathExists("/json/account_id")) {
+        target.I(NodeText());
+      }
+      if (PathExists("/json/name/surname")) {
+        target.a(NodeText());
+      }
+      if (PathExists("/json/root_info/root_namespace_id")) {
+        target.x(NodeText());
+      }
+      if (PathExists("/json/team/id")) {
+        target.W(NodeText());
+      }
+      if (PathExists("/json/team_member_id")) {
+        target.H(NodeText());
+      }
+      if (PathExists("/json/team/name")) {
+        target.K(NodeText());
+      }
+      if (PathExists("/json/account_type/.tag")) {
+        target.Z(ParseAccountType(NodeText()));
+      }
+    }
+
+    private void ParseSpaceUsage(AccountData target) {
+      if (PathExists("/json/used")) {
+        target.NU(ReadLong());
+      }
+      SetPath("/json/allocation/.tag");
+      if (v("individual", NodeText()) == 0) {
+        if (PathExists("/json/allocation/allocated")) {
+          target.S(ReadLong());
+        }
+      }
+      else {
+        if (PathExists("/json/allocation/allocated")) {
+          target.Y(ReadLong());
+        }
+        if (PathExists("/json/allocation/used")) {
+          target.J(ReadLong());
+        }
+        if (PathExists("/json/allocation/user_within_team_space_allocated")) {
+          target.S(ReadLong());
+        }
+        // When the team response gives no per-user allocation, the team allocation is used in its
+        // place.
+        if (target.jR() == 0L) {
+          target.S(target.jI());
+        }
+      }
+    }
+
+    private void ParseResources() {
+      var path = new TextBuffer();
+      var deleted = (PathExists("/json/is_deleted") && IsTrue());
+      var matches = PathExists("/json/matches");
+      if (!matches) {
+        SetPath("/json/entries");
+      }
+      var count = ChildCount();
+      var index = 1;
+      while (!(index > count)) {
+        var resource = new ResourceMetadata();
+        path.K(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
+        ParseResource(path.M(), resource);
+        if (deleted) {
+          resource.Pw(true);
+        }
+        resources.Add(resource);
+        FireResourceList(resource.H(), resource.I(), resource.r(), resource.XX(), resource.Y(), resource.Xl(), resource.C(), resource.n(), resource.o(), resource.F());
+        index++;
+      }
+    }
+
+    private void ParseResource(string path, ResourceMetadata result) {
+      var text = new TextBuffer();
+      var isFile = true;
+      if (PathExistsWithSuffix(path, "/.tag")) {
+        text.I(NodeText());
+        result.Pw(text.Z("deleted"));
+        isFile = (text.Z("folder") == false ? true : false);
+      }
+      result.PQ((isFile ? 0 : 1));
+      if (PathExistsWithSuffix(path, "/name")) {
+        result.Pj(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/path_lower")) {
+        result.Pi(NodeText());
+      }
+      // Deleted entries carry only a name and a path, so parsing stops there.
+      if (result.F()) return;
+
+      if (PathExistsWithSuffix(path, "/id")) {
+        result.PB(NodeText());
+      }
+      result.PO(0);
+      if (PathExistsWithSuffix(path, "/sharing_info")) {
+        // Traverse-only and no-access are checked only for folders, and only the first true flag
+        // is kept. Read-only applies to both files and folders.
+        if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/traverse_only") && IsTrue()) {
+          result.PO(2);
+        }
+        else if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/no_access") && IsTrue()) {
+          result.PO(3);
+        }
+        else if (PathExistsWithSuffix(path, "/sharing_info/read_only") && IsTrue()) {
+          result.PO(1);
+        }
+        if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/shared_folder_id")) {
+          result.Pf(NodeText());
+        }
+        if (PathExistsWithSuffix(path, "/sharing_info/parent_shared_folder_id")) {
+          result.Ph(NodeText());
+        }
+      }
+      if (!isFile) return;
+
+      if (PathExistsWithSuffix(path, "/client_modified")) {
+        result.Ps(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.M()));
+      }
+      if (PathExistsWithSuffix(path, "/export_info/export_as")) {
+        result.PN(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/content_hash")) {
+        result.PP(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/server_modified")) {
+        result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.M()));
+      }
+      if (PathExistsWithSuffix(path, "/rev")) {
+        text.I("rev:");
+        // The "rev:" prefix is added so revisions match what IsRevision accepts. An empty rev is
+        // not stored.
+        text.v(NodeText());
+        if (text.T() > 4) {
+          result.PR(text.M());
+        }
+      }
+      if (PathExistsWithSuffix(path, "/size")) {
+        result.Pm(ReadLong());
+      }
+    }
+
+    private void ParseSharedLinks() {
+      var path = new TextBuffer();
+      SetPath("/json/links");
+      var count = ChildCount();
+      var index = 1;
+      while (!(index > count)) {
+        var link = new SharedLinkInfo();
+        path.K("/json/links/[%d]", index);
+        ParseSharedLink(path.M(), link);
+        sharedLinks.Add(link);
+        FireSharedLinkList(link.g(), link.I(), link.b(), link.x(), link.S(), link.e(), link.M());
+        index++;
+      }
+    }
+
+    private void ParseSharedLink(string path, SharedLinkInfo result) {
+      if (!PathExistsWithSuffix(path, "/.tag")) throw new ServiceException(600, "Cannot parse shared link.");
+
+      result.H((v("file", NodeText()) == 0 ? 0 : 1));
+      if (PathExistsWithSuffix(path, "/link_permissions/can_revoke")) {
+        result.S(IsTrue());
+      }
+      if (PathExistsWithSuffix(path, "/expires")) {
+        result.o(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/id")) {
+        result.b(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/name")) {
+        result.q(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/path_lower")) {
+        result.K(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/url")) {
+        result.Y(NodeText());
+      }
+      if (PathExistsWithSuffix(path, "/link_permissions/resolved_visibility/.tag")) {
+        result.C(ParseVisibility(NodeText()));
+      }
+    }
+
+    private void ResolveIdPath(TextBuffer path) {
+      if (IsIdPath(path.M()) == false) return;
+
+      var id = new TextBuffer();
+      var metadata = new ResourceMetadata();
+      id.I(path.M());
+      // The id is cut at its first "/", the id's current lowercase path is looked up, and that
+      // path replaces the id in the buffer.
+      id.T(0, id.eR('/'));
+      GetMetadata(id.M(), metadata);
+      path.S(id.M(), metadata.r());
+    }
+
+    private void UploadResource(string path, string mode) {
+      // Resuming from a non-zero offset needs the session that was already started. Without it the
+      // finish call would have no cursor to commit to.
+      if (rcv && rct > 0L && uploadSessionId.T() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
+
+      my();
+      var tempFile = new TextBuffer();
+      var usedTempFile = false;
+      var length = eI(uploadContent);
+      if ((length > 0L || rcy != null) && mk()) {
+        ea(tempFile);
+        AB(tempFile.M(), true, uploadContent, rcy);
+        usedTempFile = true;
+        length = el(tempFile.M());
+      }
+      var contentType = new TextBuffer();
+      var headers = new TextBuffer();
+      var timeout = tt();
+      try {
+        contentType.I(ig());
+        headers.I(iY());
+        mR();
+        er("application/octet-stream");
+        N = true;
+        var args = new TextBuffer();
+        // For a chunked upload, the chunks are sent first through UploadSessionChunk. Only then is
+        // the session finished, with the commit arguments wrapped in a cursor/commit object. The
+        // session id is cleared after finishing so that the next upload starts a new session.
+        if (length > 0L && rcv) {
+          Qy(0);
+          q(length, uploadContent, tempFile.M());
+          BuildUploadArgs(path, mode, length, args);
+          Jm("arg", args.M());
+          a("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
+          uploadSessionId.n();
+        }
+        else {
+          BuildUploadArgs(path, mode, length, args);
+          Jm("arg", args.M());
+          UploadSimple(length, tempFile.M());
+        }
+      }
+      finally {
+        // This restores the content type, headers and timeout that were replaced for the
+        // octet-stream upload, and removes any temporary file. It runs even when the upload
+        // throws.
+        if (usedTempFile) eM(tempFile.M());
+        er(contentType.M());
+        QG(headers.M());
+        Qy(timeout);
+        N = false;
+        ResetRequestFlags();
+      }
+    }
+
+    private void UploadSimple(long length, string file) {
+      try {
+        eS(length);
+        var sendContent = eh(file);
+        if (sendContent) {
+          SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.v(), uploadContent.l(), true);
+        }
+        else {
+          a("https://content.dropboxapi.com/2/files/upload", 2, "");
+        }
+      }
+      finally {
+        mH();
+      }
+    }
+
+    protected internal override void UploadSessionChunk(ByteBuffer chunk, long offset) {
+      // An empty session id means the first chunk opens the session. That chunk is sent without a
+      // cursor argument, and its response is parsed to read session_id. Later chunks are appended
+      // at offset rct.
+      var starting = (uploadSessionId.T() == 0);
+      if (!starting) {
+        var args = new TextBuffer();
+        args.K("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.M(), rct);
+        Jm("arg", args.M());
+      }
+      SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
+      if (starting) {
+        if (!PathExists("/json/session_id")) throw new ServiceException(600, "Failed to create upload session.");
+
+        uploadSessionId.I(NodeText());
+      }
+      // The offset advances by the chunk length. For example, after chunks of 4096 and 4096 bytes
+      // starting at 0, the next append is sent at offset 8192.
+      rct += chunk.l();
+    }
+
+    private void BuildUrl(string url, TextBuffer result) {
+      result.I(url);
+      result.p();
+      if (skipQueryParameters) return;
+
+      var index = 0;
+      while (index < requestHeaders.Count) {
+        var header = (NameValuePair)requestHeaders[index];
+        Jm(header.b(), header.n());
+        index++;
+      }
+      // Query parameters already in the URL are split out and re-added as parameters, so the query
+      // string is rebuilt in one form along with the added header parameters.
+      var queryStart = result.eR('?');
+      if (queryStart > -1) {
+        var parts = new StringList();
+        J(result.ef((queryStart + 1)), "&", parts);
+        result.T(0, queryStart);
+        var name = new TextBuffer();
+        var value = new TextBuffer();
+        for (var part = 0; part < parts.x(); part++) {
+          name.I(parts.H(part));
+          var separator = name.eR('=');
+          // A part with no "=" or with an empty value becomes a name with an empty value. A part
+          // starting with "=" has no name and is dropped.
+          if (separator < 0 || !(separator < name.T() - 1)) {
+            value.n();
+          }
+          else if (separator > 0) {
+            value.I(name.ef((separator + 1)));
+            name.T(0, separator);
+          }
+          else continue;
+
+          Jm(name.M(), value.M());
+        }
+      }
+      for (var parameter = 0; parameter < rda.Count; parameter++) {
+        var pair = (NameValuePair)rda[parameter];
+        result.K((parameter > 0 ? '&' : '?'));
+        result.eK(pair.b());
+        result.K('=');
+        result.eK(pair.n());
+      }
+    }
+
+    protected internal override void SendRequestContent(string url, int method, byte[] content, int length, bool parseResponse) {
+      if (length < 0) length = content.Length;
+
+      // The token is attached only when no explicit request body value is set. An automatic
+      // refresh happens before the token is read.
+      if (oauth.HasAccessToken() && !omitAuthorization && requestBody.T() == 0) {
+        if (oauth.IsAutomaticRefresh()) oauth.FetchAccessToken(false);
+
+        base.SetRequestBody(oauth.GetAccessToken());
+      }
+      var fullUrl = new TextBuffer();
+      var savedBody = new TextBuffer();
+      var savedContentType = new TextBuffer();
+      try {
+        // The authorization and content type are emptied for this request only and put back in
+        // finally. Only non-empty saved values are restored.
+        if (omitAuthorization) {
+          savedBody.I(base.GetRequestBody());
+          base.SetRequestBody("");
+        }
+        if (omitContentType) {
+          savedContentType.I(ig());
+          er("");
+        }
+        BuildUrl(url, fullUrl);
+        et(fullUrl.M());
+        C(content, 0, length);
+        D(method, parseResponse);
+      }
+      finally {
+        if (savedBody.T() > 0) {
+          base.SetRequestBody(savedBody.M());
+        }
+        if (savedContentType.T() > 0) {
+          er(savedContentType.M());
+        }
+        // Request state is reset after each call unless N is set. LoadAccountAndSpace and
+        // UploadResource set N so that their several calls share state.
+        if (!this.N) mR();
+
+        mS();
+        // The per-request omit flags never carry over to the next request.
+        ResetRequestFlags();
+      }
+    }
+
+    protected internal override void ResetRequestFlags() {
+      omitAuthorization = false;
+      omitContentType = false;
+      skipQueryParameters = false;
+      base.ResetRequestFlags();
+    }
+
+    protected internal override void HandleServerError(TextBuffer response) {
+      var message = new TextBuffer();
+      base.ResetContentWriter();
+      try {
+        base.ContentWriter.I(response.M());
+        base.ContentWriter.jI();
+        base.ContentWriter.M("/json/error/.tag");
+        message.K("Server Error [%s]", NodeText());
+        if (PathExists("/json/user_message")) {
+          message.M(": %s", NodeText());
+        }
+        else if (PathExists("/json/error_summary")) {
+          message.M(": %s", NodeText());
+          message.ed('.');
+        }
+      }
+      catch (System.Exception) {
+        message.J(response.S());
+      }
+      // Token errors get code 603 so that callers can tell them apart from other server errors,
+      // which use 600.
+      if (message.et("invalid_access_token") || message.et("expired_access_token")) {
+        throw new ServiceException(603, message.M());
+      }
+      throw new ServiceException(600, message.M());
+    }
+
+    public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] interrupt) {
+      if (eventSink != null) {
+        eventSink.FireFragmentComplete(fragment, fragmentCount, interrupt);
+      }
+    }
+
+    public void FireResourceList(string id, string name, string path, int type, string modifiedTime, long size, int sharing, string revision, string extra, bool deleted) {
+      if (eventSink != null) {
+        eventSink.FireResourceList(id, name, path, type, modifiedTime, size, sharing, revision, extra, deleted);
+      }
+    }
+
+    public void FireSharedLinkList(string expires, string id, string name, string path, int type, int visibility, string url) {
+      if (eventSink != null) {
+        eventSink.FireSharedLinkList(expires, id, name, path, type, visibility, url);
+      }
+    }
+  }
+}

@@ -1,0 +1,113 @@
+using System;
+using System.Threading.Tasks;
+using CloudStorage;
+
+namespace CloudStorage
+{
+    internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient {
+        public async Task GetMetadataAsync(string path, UploadPlan options) {
+            K();
+            await dud.Lq();
+            await i("path", path);
+            await R("include_deleted", ProgressAbsolute);
+            await dud.LE();
+            await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, dud.r());
+            await e("/json", options);
+        }
+
+        public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
+            K();
+            await dud.Lq();
+            await i("from_path", fromPath);
+            await i("to_path", toPath);
+            await R("autorename", dwh);
+            // Both the flag name and the endpoint below depend on allowShared.
+            await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? dvr : dvt);
+            await dud.LE();
+            await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, dud.r());
+        }
+
+        public async Task CommitUploadSessionAsync(string folderPath, string cursor, long sinceTicks, TextBuffer2 buffer) {
+            K();
+            await dud.Lq();
+            // The cursor and commit objects are opened only when committing a session, and the
+            // extra close further down must run under this same condition or the JSON body is left
+            // unbalanced.
+            if (sinceTicks > 0 && AutoCloseFlag) {
+                // Fail before anything is written when no session id is held.
+                if (h.W() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
+                await dud.W("cursor");
+                await dud.Lq();
+                await i("session_id", h.K());
+                await m("offset", sinceTicks);
+                await dud.LE();
+                await dud.W("commit");
+                await dud.Lq();
+            };
+            await i("path", folderPath);
+            // Update mode is sent as an object with a .tag and the revision, while other modes are
+            // a plain string.
+            if (C(cursor, @"update") == 0) {
+                await dud.W("mode");
+                await dud.Lq();
+                await i(".tag", cursor);
+                await i("update", dwa.K());
+                await dud.LE();
+            } else {
+                await i("mode", cursor);
+            };
+            await R("autorename", dwh);
+            await f("client_modified", f(dwr.K(), d.K(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await R("mute", dwd);
+            await dud.LE();
+            // Closes the commit object opened above, so the condition must match the earlier one.
+            if (sinceTicks > 0 && AutoCloseFlag) {
+                await dud.LE();
+            };
+            buffer.S(dud.r());
+        }
+
+        public async Task UploadRangeAsync(string path, bool overwrite) {
+            TextBuffer2 rangeBuffer = new TextBuffer2();
+            TextBuffer2 headerBuffer = new TextBuffer2();
+            try {
+                ResumeIfNeeded(overwrite);
+                if (StartByte > 0) {
+                    rangeBuffer.S(tC());
+                    // Keep the existing headers so the finally block can restore them.
+                    headerBuffer.S(tC());
+                    // Make sure the existing headers end with CRLF before the Range line is
+                    // appended.
+                    if (rangeBuffer.W() > 0 && !rangeBuffer.ee("\r\n")) {
+                        rangeBuffer.v("\r\n");
+                    };
+                    // Open-ended range, so StartByte 1024 sends "Range: bytes=1024-".
+                    rangeBuffer.v(@"Range: bytes=");
+                    rangeBuffer.J(StartByte);
+                    rangeBuffer.v("-\r\n");
+                    ih(rangeBuffer.K());
+                }
+                dwv = true;
+                BeginTransfer(overwrite);
+                await SendRequestAsync2(path, 2, @"", false);
+            }
+            finally {
+                // Put the saved headers back even on failure, so the Range line never carries over
+                // to later requests.
+                ih(headerBuffer.K());
+                FinishTransfer();
+            };
+            await StartUploadAsync(dwi, overwrite);
+        }
+
+        public async Task LoadCachedEntryAsync(string name, UploadPlan entry) {
+            UploadPlan cachedEntry = er(name);
+            if (cachedEntry != null) {
+                // Fill the caller's object from the cache instead of making a request.
+                entry.CopyFrom(cachedEntry);
+                return;
+            };
+            await i(name, entry);
+        }
+    }
+}

@@ -1,0 +1,181 @@
+using System;
+using System.Collections.Generic;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+    internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient
+    {
+        private async Task ListFolder(int mode, string path, string query)
+        {
+            // https://www.dropbox.com/developers/documentation/http/documentation#files-list_folder 
+            // https://www.dropbox.com/developers/documentation/http/documentation#files-list_revisions 
+            // https://www.dropbox.com/developers/documentation/http/documentation#files-search_v2
+            TextBuffer2 url = new TextBuffer2();
+            TextBuffer2 modeText = new TextBuffer2();
+            bool isContinuation = false;
+
+            ((ClientBase)this).K();
+            await dud.Lq();
+            switch (mode)
+            {
+                case 0:
+                case 1:
+                    {
+                        // List Folder (Continued)
+                        TextBuffer2 cursor = new TextBuffer2();
+                        // Mode 1 always continues from its own stored cursor; mode 0 prefers a
+                        // pending page cursor and otherwise falls back to the stored latest-change
+                        // cursor.
+                        if (mode == 1)
+                        {
+                            isContinuation = (dwj.W() > 0);
+                            cursor.eG(dwj);
+                        }
+                        else
+                        {
+                            isContinuation = (dvv.W() > 0);
+
+                            if (isContinuation)
+                                cursor.eG(dvv);
+                            else
+                                cursor.eG(dwe);
+                        }
+                        url.S("https://api.dropboxapi.com/2/files/list_folder");
+                        // Any cursor switches to the continue endpoint, which accepts only the
+                        // cursor, so path and flags are sent only on a fresh listing.
+                        if (cursor.W() > 0)
+                        {
+                            url.v("/continue");
+                            await i("cursor", cursor.K());
+                        }
+                        else
+                        {
+                            await i("path", path);
+                            await ((ClientBase)this).R("recursive", dwg);
+                            await ((ClientBase)this).R("include_deleted", N);
+                            await ((ClientBase)this).R("include_mounted_folders", A);
+                            // A limit of zero or less leaves the page size to the service.
+                            if (O > 0)
+                            {
+                                await f("limit", O);
+                            }
+                        }
+                        break;
+                    }
+                case 2:
+                    {
+                        // List Revisions
+                        int revisionMode = (dwb != 0) ? dwb : (Qv(path)) ? 2 : 1;
+                        url.S("https://api.dropboxapi.com/2/files/list_revisions");
+                        D(revisionMode, modeText);
+                        await i("path", path);
+                        await i("mode", modeText.K());
+                        if (k > 0)
+                        {
+                            await f("limit", k);
+                        }
+                        break;
+                    }
+                case 3:
+                    {
+                        // Search (Continued)
+                        if (dwn.W() > 0)
+                        {
+                            isContinuation = true;
+                            url.S("https://api.dropboxapi.com/2/files/search/continue_v2");
+                            await i("cursor", dwn.K());
+                        }
+                        else
+                        {
+                            StringList2 values = new StringList2();
+
+                            url.S("https://api.dropboxapi.com/2/files/search_v2");
+                            await i("query", query);
+                            // Search filters go in a nested options object, closed before the
+                            // outer body.
+                            await dud.W("options");
+                            await dud.Lq();
+                            await f("path", path, 2);
+                            U(dwm, modeText);
+                            await i("file_status", modeText.K());
+                            await ((ClientBase)this).R("filename_only", Q);
+                            // Categories and extensions arrive as comma-separated text and are
+                            // split into arrays; the same list is reused for both.
+                            a(dwk.K(), ",", values);
+                            await X("file_categories", values, 2);
+                            a(dwl.K(), ",", values);
+                            await X("file_extensions", values, 2);
+                            if (dwc > 0)
+                            {
+                                await f("max_results", dwc);
+                            }
+                            await dud.LE();
+                        }
+                        break;
+                    }
+            }
+            await dud.LE();
+            // Sends the JSON body built above as a POST to the chosen endpoint; the body object is
+            // closed just before.
+            await T(url.K(), 2, dud.r());
+            // Prior results are kept only when the same mode ran last and this call is a
+            // continuation, so continued pages accumulate; any fresh listing or mode switch starts
+            // from an empty collection.
+            if (!((iby) && (dwx == mode)) || (!isContinuation))
+                j.Clear();
+            await pY();
+            if (mode != 2)
+            {
+                // Revision listings are single-shot and carry no cursor, so only modes 0, 1 and 3
+                // read has_more and cursors.
+                bool hasMore = await l("/json/has_more");
+                bool morePages = ((hasMore) && (v()));
+                switch (mode)
+                {
+                    case 0:
+                        // The reply cursor is stored as the next-page cursor only while more pages
+                        // remain; otherwise it is cleared so a later call does not continue a
+                        // finished listing.
+                        bool pageCursorFound = morePages;
+                        if (pageCursorFound)
+                            pageCursorFound = await l("/json/cursor");
+                        if (pageCursorFound)
+                            v(I());
+                        else
+                            v("");
+                        // The reply cursor doubles as the latest-change cursor once the last page
+                        // arrives, so it is saved only when no more pages remain.
+                        bool latestCursorFound = !morePages;
+                        if (latestCursorFound)
+                            latestCursorFound = await l("/json/cursor");
+                        if (latestCursorFound)
+                            n(I());
+                        else
+                            n("");
+                        break;
+                    case 1:
+                        bool continueCursorFound = morePages;
+                        if (continueCursorFound)
+                            continueCursorFound = await l("/json/cursor");
+                        if (continueCursorFound)
+                            p(I());
+                        else
+                            p("");
+                        break;
+                    case 3:
+                        bool searchCursorFound = morePages;
+                        if (searchCursorFound)
+                            searchCursorFound = await l("/json/cursor");
+                        if (searchCursorFound)
+                            ee(I());
+                        else
+                            ee("");
+                        break;
+                }
+            }
+            // Remembering the mode lets the next call decide whether to keep accumulated results.
+            dwx = mode;
+        }
+    }
+}

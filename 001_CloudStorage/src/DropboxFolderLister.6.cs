@@ -1,0 +1,190 @@
+using System;
+using System.Threading.Tasks;
+namespace CloudStorage {
+internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient
+{
+
+  internal virtual async System.Threading.Tasks.Task LoadMetadataAsync(string path, UploadPlan entry) {
+    TextBuffer2 buffer = new TextBuffer2();
+    bool isFile = true;
+    if (await t(path, "/.tag") != false) {
+      buffer.S(I());
+      entry.SetFinished(buffer.Z("deleted"));
+      isFile = !buffer.Z("folder");
+    }
+
+    // Attempts records the item type: 0 for a file, 1 for a folder. An entry with no ".tag" is
+    // treated as a file.
+    entry.SetAttempts(isFile ? 0 : 1);
+    if (await t(path, "/name") != false) entry.SetSuffix(I());
+    if (await t(path, "/path_lower") != false) entry.SetBody(I());
+
+    // When U() holds, the remaining fields (id, sharing, dates, size) are not read.
+    if (entry.U()) return;
+
+    if (await t(path, "/id") != false) entry.SetFolder(I());
+
+    entry.SetIndex(0);
+    if (await t(path, "/sharing_info") != false) {
+      // Sharing levels are checked in priority order: traverse-only (2), then no-access (3), then
+      // read-only (1). Only folders can get 2 or 3, and 0 is kept when none applies.
+      bool flag = !isFile;
+      if (flag)
+        flag = await t(path, "/sharing_info/traverse_only");
+      if (flag && v()) {
+        entry.SetIndex(2);
+      } else {
+        flag = !isFile;
+        if (flag)
+          flag = await t(path, "/sharing_info/no_access");
+        if (flag && v()) {
+          entry.SetIndex(3);
+        } else {
+          if (await t(path, "/sharing_info/read_only") != false &&
+          v())
+            entry.SetIndex(1);
+        }
+      }
+
+      flag = !isFile;
+      if (flag)
+        flag = await t(path, "/sharing_info/shared_folder_id");
+      if (flag)
+        entry.SetLink(I());
+      if (await t(path, "/sharing_info/parent_shared_folder_id") != false)
+        entry.SetFormat(I());
+    }
+
+    if (isFile) {
+      if (await t(path, "/client_modified") != false)
+        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.K()));
+      if (await t(path, "/export_info/export_as") != false)
+        entry.SetKind(I());
+      if (await t(path, "/content_hash") != false)
+        entry.SetDescription(I());
+      if (await t(path, "/server_modified") != false)
+        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.K()));
+      if (await t(path, "/rev") != false) {
+        buffer.S("rev:");
+        buffer.v(I());
+        // Only a non-empty rev is stored: the buffer already holds the four characters of "rev:",
+        // so a length of 4 means the revision text was empty.
+        if (buffer.W() > 4)
+          entry.SetFooter(buffer.K());
+      }
+      if (await t(path, "/size") != false)
+        entry.SetSize(Z());
+    }
+  }
+
+  private async System.Threading.Tasks.Task LoadSharedLinksAsync() {
+    TextBuffer2 linkPath = new TextBuffer2();
+    v("/json/links");
+    int count = C();
+    // Link indexes start at 1 in the JSON path syntax, so the loop runs from 1 to count.
+    for (int i = 1; i <= count; i++) {
+      ChunkInfo link = new ChunkInfo();
+      linkPath.I("/json/links/[%d]", i);
+      await LoadSharedLinkAsync(linkPath.K(), link);
+      dvq.Add(link);
+      FireSharedLinkList(link.GetLocation(), link.GetMime(), link.GetHash(), link.GetChecksum(), link.GetChunkIndex(), link.GetChunkCount(), link.GetName());
+      link = null;
+    }
+  }
+
+  private async System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo link) {
+    if (await t(path, "/.tag") == false)
+      throw new ApiException(600, "Cannot parse shared link.");
+    link.SetChunkIndex(((CharsetHolder)this).C("file", I()) == 0 ? 0 : 1);
+
+    if (await t(path, "/link_permissions/can_revoke") != false)
+      link.SetIsLast(v());
+
+    if (await t(path, "/expires") != false)
+      link.SetName(I());
+    if (await t(path, "/id") != false)
+      link.SetHash(I());
+    if (await t(path, "/name") != false)
+      link.SetMime(I());
+    if (await t(path, "/path_lower") != false)
+      link.SetChecksum(I());
+    if (await t(path, "/url") != false)
+      link.SetLocation(I());
+    if (await t(path, "/link_permissions/resolved_visibility/.tag") != false)
+      link.SetChunkCount(eC(I()));
+  }
+
+  private async System.Threading.Tasks.Task NormalizeParentPathAsync(TextBuffer2 source) {
+    TextBuffer2 parentPath;
+    UploadPlan metadata;
+    // Returns with the source untouched when eZ rejects it, so no metadata lookup is made.
+    if (!eZ(source.K())) return;
+    parentPath = new TextBuffer2();
+    metadata = new UploadPlan();
+    parentPath.S(source.K());
+    // Cuts the path at its last '/', leaving the parent directory, so only the parent is looked up
+    // and the leaf keeps its own spelling.
+    parentPath.n(0, parentPath.eM('/'));
+    await LoadMetadataAsync(parentPath.K(), metadata);
+    // Swaps the parent prefix for the lowercase path_lower the service returned, so later requests
+    // use the stored case of the parent.
+    source.r(parentPath.K(), metadata.GetBody());
+  }
+
+  private async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
+    // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
+    // file from being uploaded partway.
+    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.W() == 0)
+      throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
+
+    ValidateLocalFileReadable();
+    TextBuffer2 tempFile = new TextBuffer2();
+    bool isTempFile = false;
+    long size = GetUploadSize(dwi);
+    // Encrypted content goes to a temp file first, so the size sent must be the temp file's size
+    // and not the source's.
+    if ((size > 0 || UploadStream != null) && IsEncryptionConfigured()) {
+      GenerateTempPath(tempFile);
+      await ProcessFileAsync(tempFile.K(), true, dwi, UploadStream);
+      isTempFile = true;
+      size = GetFileSize(tempFile.K());
+    }
+
+    TextBuffer2 savedHeader = new TextBuffer2();
+    TextBuffer2 savedMetadata = new TextBuffer2();
+    int savedSetting = tX();
+    // Header, metadata and the iS setting are saved first so the finally block can restore them
+    // even when the upload throws.
+    try {
+      savedHeader.S(eV());
+      savedMetadata.S(tC());
+      ClearLogs();
+      LX("application/octet-stream");
+      LogRequestResponse = true;
+      TextBuffer2 arg = new TextBuffer2();
+      // Session uploads send the chunks, then commit with upload_session/finish. The session state
+      // is cleared only after the commit succeeds.
+      if (size > 0 && AutoCloseFlag) {
+        iS(0);
+        await TransferFileAsync(size, dwi, tempFile.K());
+        await c(sourcePath, targetPath, size, arg);
+        AddHeader("arg", arg.K());
+        await SendCommandAsync("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
+        h.D();
+      } else {
+        await c(sourcePath, targetPath, size, arg);
+        AddHeader("arg", arg.K());
+        await pm(size, tempFile.K());
+      }
+      arg = null;
+    } finally {
+      if (isTempFile) DeleteFileQuietly(tempFile.K());
+      LX(savedHeader.K());
+      ih(savedMetadata.K());
+      iS(savedSetting);
+      LogRequestResponse = false;
+      ResetRequestState();
+    }
+  }
+}
+}

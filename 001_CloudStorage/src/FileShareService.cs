@@ -1,0 +1,1146 @@
+using System;
+using CloudStorage;
+
+namespace CloudStorage {
+	internal class FileShareService : XmlResponseBase, IFileEvents, ICertificateHolder, ICloudClient {
+	private int createShareQuota;
+	private bool deleteShareSnapshots;
+	private int maxResults;
+	private bool sendMetadata;
+	private bool sendMetadataOnCopy;
+	private bool useHttps;
+	private TextBuffer2 accessKey = new TextBuffer2();
+	private TextBuffer2 accountName = new TextBuffer2();
+	private SharedKeySigner signer;
+	private TextBuffer2 copyId = new TextBuffer2();
+	private TextBuffer2 copyProgress = new TextBuffer2();
+	private TextBuffer2 copyStatus = new TextBuffer2();
+	private TextBuffer2 copyStatusDescription = new TextBuffer2();
+	private TextBuffer2 endpointSuffix = new TextBuffer2();
+	private TextBuffer2 prefix = new TextBuffer2();
+	private ObjectList2 metadata = new ObjectList2();
+	private ObjectList2 queryParams = new ObjectList2();
+	private ObjectList2 rangeList = new ObjectList2();
+	private ObjectList2 entries = new ObjectList2();
+	private ObjectList2 shares = new ObjectList2();
+	private ByteBuffer2 contentBytes = new ByteBuffer2();
+	private TextBuffer2 marker = new TextBuffer2();
+	private TextBuffer2 shareName = new TextBuffer2();
+	private TextBuffer2 sharedAccessSignature = new TextBuffer2();
+	private TextBuffer2 nextMarker = new TextBuffer2();
+	private TextBuffer2 rawHeaders = new TextBuffer2();
+	private IFileEvents eventSink = null;
+	private TextBuffer2 uploadUrl = new TextBuffer2();
+ public FileShareService(object parent, object ctx) : base (parent, ctx) {
+	if (parent is IFileEvents) eventSink = (IFileEvents)parent;
+	signer = new SharedKeySigner(ctx);
+	this.ResetFields();
+	}
+ private void ResetFields()  {
+	createShareQuota = 0;
+	deleteShareSnapshots = false;
+	FragmentBufferSize = 4194304;
+	maxResults = -1;
+	sendMetadata = false;
+	sendMetadataOnCopy = false;
+	useHttps = true;
+	accessKey.D();
+	accountName.D();
+	signer.K();
+	copyId.D();
+	copyProgress.D();
+	copyStatus.D();
+	copyStatusDescription.D();
+	endpointSuffix.S(".core.windows.net");
+	metadata.Clear();
+	prefix.D();
+	queryParams.Clear();
+	rangeList.Clear();
+	entries.Clear();
+	contentBytes.l();
+	marker.D();
+	shareName.D();
+	sharedAccessSignature.D();
+	shares.Clear();
+	nextMarker.D();
+	uploadUrl.D();
+	rawHeaders.D();
+}
+ public string GetAccessKey()  {
+	return accessKey.K();
+}
+ public void SetAccessKey(string value)  {
+	accessKey.S(value);
+}
+ public string GetAccountName()  {
+	return accountName.K();
+}
+ public void SetAccountName(string value)  {
+	accountName.S(value);
+}
+ public string GetEndpointSuffix()  {
+	return endpointSuffix.K();
+}
+ /// <summary>
+ /// Blank input restores the default suffix. A single trailing "/" is dropped so BuildUrl does not
+ /// produce "//" before the share.
+ /// </summary>
+ public void SetEndpointSuffix(string value)  {
+	endpointSuffix.S(value);
+	endpointSuffix.x();
+	if (endpointSuffix.W() == 0) {
+		endpointSuffix.S(".core.windows.net");
+	}
+	else if (endpointSuffix.ee("/")) {
+		endpointSuffix.n(0,endpointSuffix.W() - 1);
+	}
+}
+ private int GetMaxResults()  {
+	return maxResults;
+}
+ /// <summary>
+ /// Only -1 (no limit) or 1 through 5000 are accepted. Zero and negative values other than -1
+ /// throw.
+ /// </summary>
+ private void SetMaxResults(int value)  {
+	if (!(value == -1 || value >= 1) || value > 5000)
+			throw new ApiException(202, "Valid values for MaxResults are -1 or 1-5000 (inclusive).");
+	maxResults = value;
+}
+ public ObjectList2 GetMetadataHeaders()  {
+	return metadata;
+}
+ public string GetRawHeaders()  {
+	return rawHeaders.K();
+}
+ public void SetRawHeaders(string value)  {
+	rawHeaders.S(value);
+}
+ public string GetPrefix()  {
+	return prefix.K();
+}
+ public void SetPrefix(string value)  {
+	prefix.S(value);
+}
+ public ObjectList2 GetQueryParams()  {
+	return queryParams;
+}
+ public override string GetLastRequestText()  {
+	return RangeHeader.K();
+}
+ public override void SetLastRequestText(string value)  {
+	RangeHeader.S(value);
+}
+ public ObjectList2 GetRangeList()  {
+	return rangeList;
+}
+ public byte[] GetContentBytes()  {
+	return contentBytes.b();
+}
+ public void SetContentBytes(byte[] value)  {
+	contentBytes.I(value);
+}
+ public string GetMarker()  {
+	return marker.K();
+}
+ public void SetMarker(string value)  {
+	marker.S(value);
+}
+ public ObjectList2 GetEntries()  {
+	return entries;
+}
+ public string GetDirectoryPath()  {
+	return shareName.K();
+}
+ /// <summary>
+ /// Every "/" is removed, so the share name can never contain a path separator.
+ /// </summary>
+ public void SetDirectoryPath(string value)  {
+	shareName.S(value);
+	shareName.r("/","");
+	shareName.Y();
+}
+ public string GetSharedAccessSignature()  {
+	return sharedAccessSignature.K();
+}
+ public string GetNextMarker()  {
+	return nextMarker.K();
+}
+ public void SetNextMarker(string value)  {
+	nextMarker.S(value);
+}
+ public ObjectList2 GetShares()  {
+	return shares;
+}
+ public bool GetUseHttps()  {
+	return useHttps;
+}
+ public void SetUseHttps(bool value)  {
+	useHttps = value;
+}
+ /// <summary>
+ /// Every setting is reset to its default after the base execution completes.
+ /// </summary>
+ public override async System.Threading.Tasks.Task ExecuteBaseAsync() {
+	await base.ExecuteBaseAsync();
+	ResetFields();
+}
+ /// <summary>
+ /// Property-style accessor. Names with a getter return their text, and setters fall through to
+ /// return an empty string. Unknown names go to the base class.
+ /// </summary>
+ protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest ctx)  {
+	if (ctx.H("APIVersion") && ctx.a())
+		return "2018-03-28";
+	else if (ctx.H("CopyId") && ctx.a())
+		return copyId.K();
+	else if (ctx.H("CopyProgress") && ctx.a())
+		return copyProgress.K();
+	else if (ctx.H("CopyStatus") && ctx.a())
+		return copyStatus.K();
+	else if (ctx.H("CopyStatusDesc") && ctx.a())
+		return copyStatusDescription.K();
+	else if (ctx.H("CreateShareQuota")) {
+		if (ctx.a())
+			return createShareQuota.ToString() ?? "";
+		else
+			createShareQuota = ctx.J();
+	}
+	else if (ctx.H("DeleteShareSnapshots")) {
+		if (ctx.a())
+			return deleteShareSnapshots ? "True" : "False";
+		else
+			deleteShareSnapshots = ctx.T();
+	}
+	else if (ctx.H("Endpoint")) {
+		if (ctx.a())
+			return GetEndpointSuffix();
+		else
+			SetEndpointSuffix(ctx.U());
+	}
+	else if (ctx.H("FragmentSize") && !ctx.a())
+		return "";
+	else if (ctx.H("LastStringToSign") && ctx.a())
+		return signer.r();
+	else if (ctx.H("MaxResults")) {
+		if (ctx.a())
+			return GetMaxResults().ToString() ?? "";
+		else
+			SetMaxResults(ctx.J());
+	}
+	else if (ctx.H("SendMetadata")) {
+		if (ctx.a())
+			return sendMetadata ? "True" : "False";
+		else
+			sendMetadata = ctx.T();
+	}
+	else if (ctx.H("SendMetadataOnCopy")) {
+		if (ctx.a())
+			return sendMetadataOnCopy ? "True" : "False";
+		else
+			sendMetadataOnCopy = ctx.T();
+	}
+	else if (ctx.H("SharedAccessSignature")) {
+		if (ctx.a())
+			return sharedAccessSignature.K();
+		else
+			sharedAccessSignature.S(ctx.U());
+	}
+	else
+		return await base.ExecuteBaseRequestAsync(ctx);
+	return "";
+}
+ public async System.Threading.Tasks.Task AbortCopyAsync(string srcFilePath, string copyId)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(srcFilePath,"DestFilePath must be specified when calling this method.", true);
+	CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), srcFilePath, query);
+	AddHeader("comp", "copy");
+	AddHeader("copyid", copyId);
+	AddRequestHeader("x-ms-copy-action","abort");
+	await SendCommandAsync(query.K(), 5, "");
+}
+ public async System.Threading.Tasks.Task AddMetadataEntryAsync(string file, string name)  {
+	HeaderEntry item;
+
+	item = new HeaderEntry();
+	item.K(file);
+	item.r(name);
+	metadata.Add(item);
+}
+ public void AddMetadataEntry(string file, string name)  {
+	HeaderEntry item = new HeaderEntry();
+	item.K(file);
+	item.r(name);
+	metadata.Add(item);
+}
+ public async System.Threading.Tasks.Task SetQueryParamAsync(string dir, string name)  {
+	SetHeaderIn(queryParams, dir, name, false);
+}
+ public async System.Threading.Tasks.Task ClearRangeAsync(string filePath, long first, long last)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(filePath,"DestFilePath must be specified when calling this method.", true);
+	if (first < 0) throw new ApiException(202, "First must be greater than or equal to 0.");
+	if (last < 0) throw new ApiException(202, "Last must be greater than or equal to 0.");
+	if (last < first) throw new ApiException(202, "Last must be greater than or equal to First.");
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), filePath, query);
+	AddHeader("comp", "range");
+	AddRequestHeader("x-ms-write", "clear");
+	ExtraBuffer.I("bytes=%lld-%lld", first, last);
+	AddRequestHeader("x-ms-range", ExtraBuffer.K());
+	await SendCommandAsync(query.K(), 5, "");
+}
+ public async System.Threading.Tasks.Task<string> CopyFileAsync(string sourcePath, string destPath, string containerPath)  {
+	TextBuffer2 dest;
+	TextBuffer2 source;
+
+	CheckShare();
+	ThrowIfEmpty(sourcePath,"FromFilePath must be specified when calling this method.", true);
+	ThrowIfEmpty(destPath, "ToFilePath must be specified when calling this method.", true);
+	source = new TextBuffer2();
+	source.S(((CharsetHolder)this).W(containerPath) > 0 ? containerPath : shareName.K());
+	source.Y();
+	dest = new TextBuffer2();
+	BuildUrl(source.K(), destPath, dest);
+	BuildUrl(shareName.K(), sourcePath, ExtraBuffer);
+	AddRequestHeader("x-ms-copy-source",ExtraBuffer.K());
+	if (sendMetadataOnCopy) AddMetadataHeaders();
+	await SendCommandAsync(dest.K(), 5, "");
+	ReadCopyStatus();
+	// The copy id is returned only while the copy is still pending. A copy that completes at once
+	// yields an empty string.
+	return copyStatus.Z("pending") ? copyId.K() : "";
+}
+ public async System.Threading.Tasks.Task<string> CreateFileAsync(string newPath, long newSize)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(newPath, "NewFilePath must be specified when calling this method.", true);
+	if (newSize < 0) throw new ApiException(202, "FileLength must be greater than or equal to 0.");
+	NormalizePath(newPath, ExtraBuffer);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	AddRequestHeader("x-ms-type","file");
+	AddRequestHeaderLong("x-ms-content-length",newSize);
+	if (sendMetadata) AddMetadataHeaders();
+	await SendCommandAsync(query.K(), 5, "");
+	return ExtraBuffer.K();
+}
+ public async System.Threading.Tasks.Task<string> CreateDirectoryAsync(string newPath)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(newPath,"NewFolderPath must be specified when calling this method.", true);
+	NormalizePath(newPath, ExtraBuffer);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	AddHeader("restype", "directory");
+	if (sendMetadata) AddMetadataHeaders();
+	await SendCommandAsync(query.K(), 5, "");
+	return ExtraBuffer.K();
+}
+ public async System.Threading.Tasks.Task CreateShareAsync()  {
+	TextBuffer2 query;
+
+	CheckShare();
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), "", query);
+	AddHeader("restype","share");
+	if (createShareQuota > 0)
+		AddRequestHeaderInt("x-ms-share-quota",createShareQuota);
+	if (sendMetadata) AddMetadataHeaders();
+	await SendCommandAsync(query.K(), 5, "");
+}
+ public async System.Threading.Tasks.Task DeleteFileAsync(string path)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(path,"FilePath must be specified when calling this method.", true);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), path, query);
+	await SendCommandAsync(query.K(), 6, "");
+}
+ public async System.Threading.Tasks.Task DeleteDirectoryAsync(string path)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(path, "FilePath must be specified when calling this method.", true);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), path, query);
+	AddHeader("restype", "directory");
+	await SendCommandAsync(query.K(), 6, "");
+}
+ public async System.Threading.Tasks.Task DeleteShareAsync()  {
+	TextBuffer2	query;
+
+	CheckShare();
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), "", query);
+	AddHeader("restype", "share");
+	if (deleteShareSnapshots)
+		AddRequestHeader("x-ms-delete-snapshots", "include");
+	await SendCommandAsync(query.K(), 6, "");
+}
+ public async System.Threading.Tasks.Task DownloadFileAsync(string filePath)  {
+	TextBuffer2 query, temp;
+
+	CheckShare();
+	ThrowIfEmpty(filePath,"FilePath must be specified when calling this method.", true);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), filePath, query);
+	try {
+		// Resume support: with no explicit range and a positive StartByte, only the bytes from
+		// StartByte onward are requested.
+		ResumeIfNeeded(true);
+		if (RangeHeader.W() == 0 && StartByte > 0) {
+			temp = new TextBuffer2();
+			temp.S("bytes=");
+			temp.J(StartByte);
+			temp.r('-');
+			AddRequestHeader("x-ms-range", temp.K());
+		}
+		BeginTransfer(true);
+		await SendRequestAsync2(query.K(), 1, "", false);
+	}
+	finally {
+		// Transfer state is closed even if the request fails.
+		FinishTransfer();
+	}
+	await StartUploadAsync(contentBytes, true);
+}
+ public async System.Threading.Tasks.Task GetFilePropertiesAsync(string path)  {
+	CheckShare();
+	ThrowIfEmpty(path, "FilePath must be specified when calling this method.", true);
+	await GetPropertiesAsync(path, 0);
+}
+ public async System.Threading.Tasks.Task GetDirectoryPropertiesAsync(string path)  {
+	CheckShare();
+	ThrowIfEmpty(path, "FilePath must be specified when calling this method.", true);
+	await GetPropertiesAsync(path, 1);
+}
+ /// <summary>
+ /// When a non-empty "si" query parameter is present, permissions and expiry may be omitted.
+ /// Otherwise both are required. sr is "f" for a file path and "s" when the path is empty or "/".
+ /// </summary>
+ public async System.Threading.Tasks.Task<string> CreateSharedAccessSignatureAsync(string path, string permissions, string startTime, string expiryTime)  {
+	int h;
+	TextBuffer2 url;
+	TextBuffer2 url2;
+	CheckShare();
+	CheckNotEmpty(accountName.K(), "The Account property must be set before calling this method.");
+	CheckNotEmpty(accessKey.K(), "The AccessKey property must be set before calling this method.");
+	h = FindHeaderIndex(queryParams, "si");
+	if (h < 0 || ((CharsetHolder)this).W(((QueryParam)queryParams[h]).I()) == 0) {
+		CheckNotEmpty(permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+		CheckNotEmpty(expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+	}
+	url = new TextBuffer2();
+	NormalizePath(path, url);
+	// A lone "/" means the whole share, so it is treated as an empty path.
+	if (url.Z("/"))
+		url.D();
+	ExtraBuffer.D();
+	try {
+		url2 = new TextBuffer2();
+		AddHeader("sv", "2018-03-28");
+		AddHeaderIfValue("sp", permissions);
+		AddHeaderIfValue("st", startTime);
+		AddHeaderIfValue("se", expiryTime);
+		AddHeader("sr", url.W() > 0 ? "f" : "s");
+		url2.S(shareName.K());
+		if (url.W() > 0)
+			url2.v(url.K());
+		AddQueryParams(true);
+		signer.R(accountName.K(), accessKey.K());
+		signer.J("file", url2.K(), AdditionalHeaders, ExtraBuffer);
+		AddHeader("sig", ExtraBuffer.K());
+		BuildUrl(shareName.K(), url.K(), url2);
+		BuildRequestUrl(url2.K(), ExtraBuffer);
+	}
+	finally {
+		// The SAS parameters were added to the shared request state, so it is reset even if
+		// signing throws.
+		ResetRequestState();
+	}
+	return ExtraBuffer.K();
+}
+ public async System.Threading.Tasks.Task GetRangeListAsync(string filePath)  {
+	TextBuffer2 query;
+	int n, i;
+	ByteRange range;
+
+	CheckShare();
+	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), filePath, query);
+	AddHeader("comp", "rangelist");
+	await SendCommandAsync(query.K(), 1, "");
+	U("/Ranges");
+	// Initialize the list before adding items
+	// to it.
+	rangeList.Clear();
+	n = C();
+	if (n > 0) {
+		i = 1;
+		while (!(i > n)) {
+			range = new ByteRange();
+			U("/Ranges",i,"/Start");
+			range.l(Z());
+			U("/Ranges",i,"/End");
+			range.p(Z());
+			rangeList.Add(range);
+			i = i + 1;
+		}
+	}
+}
+ /// <summary>
+ /// Makes two requests. The first reads the share properties and metadata from headers, the second
+ /// reads usage from the stats body. The same query text is reused for both.
+ /// </summary>
+ public async System.Threading.Tasks.Task GetShareStatsAsync()  {
+	TextBuffer2 query;
+	ShareEntry share;
+	CheckShare();
+	share = new ShareEntry();
+	LogRequestResponse = true;
+	try {
+		ClearLogs();
+		query = new TextBuffer2();
+		BuildUrl(shareName.K(), "", query);
+		AddHeader("restype","share");
+		await SendCommandAsync(query.K(), 3, "");
+		FillShareEntry(shareName.K(), share);
+		ReadMetadataHeaders();
+		AddHeader("restype","share");
+		AddHeader("comp","stats");
+		await SendCommandAsync(query.K(), 1, "");
+		U("/ShareStats/ShareUsage");
+		share.T(g());
+		shares.Clear();
+		shares.Add(share);
+	}
+	finally {
+		LogRequestResponse = false;
+	}
+	FireShareList(share.q(),share.C(),share.p(),share.e());
+}
+ public async System.Threading.Tasks.Task ListDirectoryAsync(string path)  {
+	TextBuffer2 file;
+	TextBuffer2 query;
+	bool hasNext;
+
+	CheckShare();
+	file = new TextBuffer2();
+	query = new TextBuffer2();
+	NormalizePath(path, file);
+	BuildUrl(shareName.K(), file.K(), query);
+	AddHeader("restype", "directory");
+	AddHeader("comp", "list");
+	AddHeaderIfValue("marker", marker.K());
+	AddHeaderIfValue("prefix", prefix.K());
+	if (maxResults > 0) AddHeaderInt("maxresults", maxResults);
+	await SendCommandAsync(query.K(), 1, "");
+	// With AccumulatePages, results are appended across pages. An empty marker means the first
+	// page, so the list starts fresh.
+	if (!AccumulatePages || marker.W() == 0)
+		entries.Clear();
+	ParseEntries(shareName.K(), file.K());
+	hasNext = await C("/EnumerationResults/NextMarker", marker);
+	// With no NextMarker in the response, the marker is cleared so the next call starts from the
+	// beginning.
+	if (!hasNext) marker.D();
+}
+ public async System.Threading.Tasks.Task ListSharesAsync()  {
+	TextBuffer2 query;
+	bool hasNext;
+
+	query = new TextBuffer2();
+	BuildUrl("", "", query);
+	AddHeader("comp", "list");
+	AddHeaderIfValue("marker", nextMarker.K());
+	AddHeaderIfValue("prefix", prefix.K());
+	if (maxResults > 0) AddHeaderInt("maxresults", maxResults);
+	await SendCommandAsync(query.K(), 1, "");
+	if (!AccumulatePages || nextMarker.W() == 0)
+		shares.Clear();
+	ParseShares();
+	hasNext = await C("/EnumerationResults/NextMarker", nextMarker);
+	// Clearing nextMarker on the last page makes a following call restart the share listing.
+	if (!hasNext) nextMarker.D();
+}
+ public async System.Threading.Tasks.Task WriteFileAsync(string filePath, long writeOffset)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+	if (writeOffset < 0) throw new ApiException(202, "WriteOffset must be greater than or equal to 0.");
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), filePath, query);
+	await WriteRangeAsync(query.K(), writeOffset, null);
+}
+ public async System.Threading.Tasks.Task ResizeFileAsync(string filePath, long newSize)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+	if (newSize < 0) throw new ApiException(202, "NewSize must be greater than or equal to 0.");
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), filePath, query);
+	AddHeader("comp", "properties");
+	AddRequestHeaderLong("x-ms-content-length", newSize);
+	await SendCommandAsync(query.K(), 5, "");
+}
+ public async System.Threading.Tasks.Task SetShareQuotaAsync(int quota)  {
+	TextBuffer2 query;
+
+	CheckShare();
+	if (quota < 1) throw new ApiException(202, "Quota must be greater than or equal to 1.");
+	query = new TextBuffer2();
+	BuildUrl(shareName.K(), "", query);
+	AddHeader("restype", "share");
+	AddHeader("comp", "properties");
+	AddRequestHeaderInt("x-ms-share-quota", quota);
+	await SendCommandAsync(query.K(), 5, "");
+}
+ public async System.Threading.Tasks.Task SetResourceMetadataAsync(string tag, int type)  {
+	TextBuffer2 address, query;
+
+	CheckShare();
+	if (type < 0 || type > 2) throw new ApiException(202, "ResourceType must be 0, 1, or 2.");
+	// File (0) and directory (1) need a path. Share (2) ignores it and targets the share root.
+	if (type < 2 && (((object)tag == null || ((CharsetHolder)this).W(tag) == 0))) {
+		query = new TextBuffer2();
+		query.I("Path must be specified when calling this method with a ResourceType of %d.", type);
+		throw new ApiException(604, query.K());
+	}
+	address = new TextBuffer2();
+	BuildUrl(shareName.K(), type < 2 ? tag : "", address);
+	AddMetadataHeaders();
+	AddHeader("comp", "metadata");
+	if (type == 1)
+		AddHeader("restype", "directory");
+	else if (type == 2)
+		AddHeader("restype", "share");
+	await SendCommandAsync(address.K(), 5, "");
+}
+ /// <summary>
+ /// Uploads the current content as a new file at the normalized path and returns that path.
+ /// </summary>
+ public async System.Threading.Tasks.Task<string> RenameFileAsync(string filePath)  {
+	TextBuffer2 address;
+
+	CheckShare();
+	ThrowIfEmpty(filePath,"NewFilePath must be specified when calling this method.", true);
+	address = new TextBuffer2();
+	NormalizePath(filePath, address);
+	await UploadFileAsync(address.K());
+	ExtraBuffer.eG(address);
+	return ExtraBuffer.K();
+}
+ private void AddMetadataHeaders()  {
+	// A name already starting with "x-ms-meta-" is sent as is. Otherwise the prefix is added, so
+	// "color" becomes "x-ms-meta-color".
+	HeaderEntry item;
+	TextBuffer2 name = new TextBuffer2();
+	for (int i = 0; i < metadata.Count; i++) {
+		item = (HeaderEntry)metadata[i];
+		name.S(item.v());
+		if (!name.eQ("x-ms-meta-")) {
+			name.S("x-ms-meta-");
+			name.v(item.v());
+		}
+		AddRequestHeader(name.K(), item.D());
+	}
+}
+ private void BuildUrl(string share, string path, TextBuffer2 url)  {
+	url.S(useHttps ? "https://" : "http://");
+	url.v(accountName.K());
+	url.v(".file");
+	url.v(endpointSuffix.K());
+	url.r('/');
+	if (base.W(share) > 0) {
+		url.v(share);
+		if (base.W(path) > 0) {
+			// Insert a separator only when the path does not already begin with "/", so "a" and
+			// "/a" give the same URL.
+			if (l("/", path, 1) != 0) {
+				url.r('/');
+			}
+			SharedKeySigner.C(path, url);
+			if (url.ee("/")) {
+				url.n(0, url.W() - 1);
+			}
+		}
+	}
+	AppendSharedAccessSignature(url);
+}
+ /// <summary>
+ /// Result always starts with "/" and has no trailing "/" unless it is just "/". For example,
+ /// "dir/sub/" becomes "/dir/sub".
+ /// </summary>
+ private void NormalizePath(string path, TextBuffer2 result)  {
+	result.D();
+	if (l("/", path, 1) != 0) {
+		result.r('/');
+	}
+	result.v(path);
+	if (result.W() > 1 && result.ee("/")) {
+		result.n(0, result.W() - 1);
+	}
+}
+ private async System.Threading.Tasks.Task GetPropertiesAsync(string path, int type)  {
+	TextBuffer2 query;
+	FileEntry entry;
+
+	query = new TextBuffer2();
+	NormalizePath(path, ExtraBuffer);
+	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	if (type == 1)
+		AddHeader("restype", "directory");
+	entry = new FileEntry();
+	await SendCommandAsync(query.K(), 3, "");
+	FillFileEntry(shareName.K(), ExtraBuffer.K(), type, entry);
+	ReadMetadataHeaders();
+	if (type == 0)
+		ReadCopyStatus();
+	entries.Clear();
+	entries.Add(entry);
+	FireResourceList(entry.W(), entry.l(), entry.M(), entry.S(), entry.x(), entry.Y(), entry.b());
+}
+ private void ReadCopyStatus()  {
+	copyId.S(GetHeaderValue("x-ms-copy-id"));
+	copyProgress.S(GetHeaderValue("x-ms-copy-progress"));
+	copyStatus.S(GetHeaderValue("x-ms-copy-status"));
+	copyStatusDescription.S(GetHeaderValue("x-ms-copy-status-description"));
+}
+ private void ReadMetadataHeaders()  {
+	metadata.Clear();
+	TextBuffer2 name = new TextBuffer2();
+	ObjectList2 headers = tw();
+	for (int i = 0; i < headers.Count; i++) {
+		MetadataEntry header = (MetadataEntry)headers[i];
+		name.S(header.J());
+		if (name.eQ("x-ms-meta-")) {
+			// Strip the 10-character "x-ms-meta-" prefix so stored names match what
+			// AddMetadataEntry accepts.
+			name.C(10);
+			AddMetadataEntry(name.K(), header.p());
+		}
+	}
+}
+ private void FillFileEntry(string share, string path, int type, FileEntry entry)  {
+	TextBuffer2 value = new TextBuffer2();
+	entry.U(GetHeaderValue("Content-MD5"));
+	entry.Y(GetHeaderValue("Content-Type"));
+	entry.M(GetHeaderValue("ETag"));
+	entry.b(GetHeaderValue("Last-Modified"));
+	value.S(path);
+	// When the path has no "/", el returns -1 and the whole path is kept as the name.
+	value.C(value.el('/') + 1);
+	entry.I(value.K());
+	entry.x(path);
+	entry.S(share);
+	value.S(GetHeaderValue("Content-Length"));
+	// A missing Content-Length is recorded as 0 rather than parsed.
+	entry.g(value.W() > 0 ? value.a() : 0L);
+	entry.e(type);
+}
+ private void ParseEntries(string share, string directory)  {
+	base.U("/EnumerationResults/Entries");
+	int count = C();
+	int type;
+	TextBuffer2 path = new TextBuffer2();
+	for (int i = 1; !(i > count); i++) {
+		H("/EnumerationResults/Entries", i);
+		// Any entry kind other than "File" is treated as a directory (1).
+		type = ((CharsetHolder)this).C("File", q()) == 0 ? 0 : 1;
+		path.S(directory);
+		path.r('/');
+		U("/EnumerationResults/Entries", i, "/Name");
+		path.v(I());
+		FileEntry entry = new FileEntry();
+		entry.I(I());
+		entry.x(path.K());
+		entry.S(share);
+		entry.e(type);
+		if (type == 0) {
+			U("/EnumerationResults/Entries", i, "/Properties/Content-Length");
+			entry.g(Z());
+		}
+		entries.Add(entry);
+		FireResourceList(entry.W(), entry.l(), entry.M(), entry.S(), entry.x(), entry.Y(), entry.b());
+	}
+}
+ private void FillShareEntry(string share, ShareEntry entry)  {
+	TextBuffer2 value = new TextBuffer2();
+	entry.C(GetHeaderValue("ETag"));
+	entry.l(GetHeaderValue("Last-Modified"));
+	entry.v(share);
+	value.S(GetHeaderValue("x-ms-share-quota"));
+	entry.I(value.o());
+}
+ private void ParseShares()  {
+	base.U("/EnumerationResults/Shares");
+	int count = C();
+	for (int i = 1; !(i > count); i++) {
+		ShareEntry share = new ShareEntry();
+		U("/EnumerationResults/Shares", i, "/Properties/Etag");
+		share.C(I());
+		U("/EnumerationResults/Shares", i, "/Properties/Last-Modified");
+		share.l(I());
+		U("/EnumerationResults/Shares", i, "/Name");
+		share.v(I());
+		U("/EnumerationResults/Shares", i, "/Properties/Quota");
+		share.I(g());
+		shares.Add(share);
+		FireShareList(share.q(), share.C(), share.p(), share.e());
+	}
+}
+ private async System.Threading.Tasks.Task WriteRangeAsync(string url, long offset, ByteBuffer2 source)  {
+	TextBuffer2 headerValue;
+	long count, last;
+	bool gzip, update;
+
+	headerValue = new TextBuffer2();
+	count = source != null ? source.r() : GetUploadSize(contentBytes);
+	last = count;
+	// Decrement only when there is data, so last is never below offset.
+	if (last > 0) --last;
+	last += offset;
+	AddHeader("comp","range");
+	AddRequestHeader("x-ms-write","update");
+	headerValue.S("bytes=");
+	headerValue.J(offset);
+	headerValue.r('-');
+	headerValue.J(last);
+	AddRequestHeader("x-ms-range",headerValue.K());
+	try {
+		BeginNestedProgress(count);
+		if (source == null) {
+			update = await CanSkipUploadAsync("");
+			gzip = update;
+			if (gzip) {
+				await SendChunkAsync(url,5,contentBytes.b(),contentBytes.r(),false);
+			}
+			else {
+				signer.n(count);
+				await SendCommandAsync(url, 5, "");
+			}
+		}
+		else {
+			await SendChunkAsync(url,5,source.b(),source.r(),false);
+		}
+	}
+	finally {
+		EndProgress();
+	}
+}
+ private async System.Threading.Tasks.Task UploadFileAsync(string url)  {
+	TextBuffer2 headerValue;
+	bool sharedKey;
+	long contentLength;
+
+	ValidateLocalFileReadable();
+	headerValue = new TextBuffer2();
+	sharedKey = false;
+	contentLength = GetUploadSize(contentBytes);
+	// When encryption is configured and there is content, the payload is first written to a
+	// temporary file. The upload length becomes that file's size, not the original content length.
+	if ((contentLength > 0 || UploadStream != null) && IsEncryptionConfigured()) {
+		GenerateTempPath(headerValue);
+		await ProcessFileAsync(headerValue.K(), true, contentBytes, UploadStream);
+		sharedKey = true;
+		contentLength = GetFileSize(headerValue.K());
+	}
+	try {
+		LogRequestResponse = true;
+		// A fresh file is created only when StartByte is zero. A resumed upload (StartByte > 0)
+		// writes into the existing file rather than truncating it.
+		ClearLogs();
+		if (StartByte == 0)
+			await CreateFileAsync(url, contentLength);
+		BuildUrl(shareName.K(), url, uploadUrl);
+		await TransferFileAsync(contentLength, contentBytes, headerValue.K());
+	}
+	finally {
+		LogRequestResponse = false;
+		// The temporary file exists only when the encryption branch ran, so it is deleted only
+		// then.
+		if (sharedKey) DeleteFileQuietly(headerValue.K());
+		ResetRequestState();
+	}
+}
+ private void CheckShare()  {
+	if (shareName.W() == 0) throw new ApiException(604, "Share must be set before calling this method.");
+}
+ /// <summary>
+ /// Called once per fragment of an upload. StartByte is the write offset and advances by the
+ /// fragment length after each write, so fragments must arrive in file order.
+ /// </summary>
+ protected internal override async System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 small, long offset)  {
+	await WriteRangeAsync(uploadUrl.K(), StartByte, small);
+	StartByte += small.r();
+}
+ protected internal override async System.Threading.Tasks.Task SendChunkAsync(string url, int dimension, byte[] buffer, int bytes, bool position)  {
+	TextBuffer2 u;
+	// If caller didn't specify the number of bytes to
+	// transmit, default to the entire buffer.
+	if (bytes < 0) bytes = buffer.Length;
+	try {
+		u = new TextBuffer2();
+		AddQueryParams(false);
+		BuildRequestUrl(url, u);
+		AddDefaultHeaders();
+		if (bytes > 0)
+			signer.n(bytes);
+		SignRequest(dimension, u.K());
+		ApplyRequestHeaders();
+		base.LW(u.K());
+		x(buffer,0,bytes);
+		await SendWithRetryAsync(dimension, position);
+	}
+	finally {
+		if (!LogRequestResponse) ClearLogs();
+		LogTransfer();
+		ResetRequestState();
+	}
+}
+ /// <summary>
+ /// Only the part after the first "?" of the stored signature is used. It is joined with "?" or
+ /// "&amp;" depending on whether the URL already has a query.
+ /// </summary>
+ private void AppendSharedAccessSignature(TextBuffer2 url)  {
+	if (((CharsetHolder)this).W(GetSharedAccessSignature()) > 0) {
+		TextBuffer2 copy = new TextBuffer2();
+		copy.S(GetSharedAccessSignature());
+		int pos = copy.eM('?');
+		
+		if (pos > -1) {
+			copy.C(pos + 1);
+		}
+		
+		pos = url.eM('?');
+		
+		if (pos == -1) {
+			url.v("?");
+		}
+		else {
+			url.v("&");
+		}
+		
+		url.v(copy.K());
+	}
+}
+ /// <summary>
+ /// When exclude is true, a user query parameter whose name is already present is skipped, so it
+ /// cannot override sv, sp, st, se or sr.
+ /// </summary>
+ private void AddQueryParams(bool exclude)  {
+	int i;
+	QueryParam entry;
+	i = 0;
+	while (i < queryParams.Count) {
+		entry = (QueryParam)queryParams[i];
+		if (exclude && ContainsHeader(AdditionalHeaders, entry.x())) {
+			i = i + 1;
+			continue;
+		}
+		AddHeader(entry.x(), entry.I());
+		i = i + 1;
+	}
+}
+ /// <summary>
+ /// Gathers query parameters from queryParams and from any "?" part of tag into AdditionalHeaders,
+ /// then rebuilds the URL with them in that list's order. A pair with no "=" or an empty value is
+ /// kept with an empty value. A pair whose "=" is the first character is dropped.
+ /// </summary>
+ private void BuildRequestUrl(string tag, TextBuffer2 url)  {
+	TextBuffer2 builder;
+	int p;
+	int i;
+	QueryParam entry;
+	int i2;
+	StringList2 collection;
+	int i3;
+	TextBuffer2 pair;
+	TextBuffer2 tempMetaData;
+
+	builder = url;
+	builder.S(tag);
+	builder.I();
+	for (i = 0; i < queryParams.Count; i++) {
+		entry = (QueryParam)queryParams[i];
+		AddHeader(entry.x(), entry.I());
+	}
+	p = builder.eM('?');
+	if (p > -1) {
+		collection = new StringList2();
+		ParseValues(builder.ek(p + 1), "&", collection);
+		builder.n(0, p);
+		pair = new TextBuffer2();
+		tempMetaData = new TextBuffer2();
+		i2 = 0;
+		while (i2 < collection.U()) {
+			pair.S(collection.U(i2));
+			i3 = pair.eM('=');
+			// i3 >= length-1 means "=" is the last character, so the value is empty.
+			if (i3 < 0 || i3 >= pair.W() - 1) {
+				tempMetaData.D();
+				AddHeader(pair.K(), tempMetaData.K());
+			} else if (i3 > 0) {
+				tempMetaData.S(pair.ek(i3 + 1));
+				tempMetaData.T();
+				pair.n(0, i3);
+				AddHeader(pair.K(), tempMetaData.K());
+			}
+			i2 = i2 + 1;
+		}
+	}
+	for (i3 = 0; (i3) < (AdditionalHeaders.Count); i3++) {
+		entry = (QueryParam)AdditionalHeaders[i3];
+		builder.r(i3 > 0 ? '&' : '?');
+		builder.eO(entry.x());
+		builder.r('=');
+		builder.eO(entry.I());
+	}
+}
+ /// <summary>
+ /// Raw headers are split on CRLF. A line without ":" is a continuation and is appended, after a
+ /// space, to the previous header. A continuation before any header is ignored.
+ /// </summary>
+ private void AddDefaultHeaders()  {
+	TextBuffer2 h;
+	HeaderParser2 reader;
+	Header pair = null;
+	h = new TextBuffer2();
+	AddRequestHeader("x-ms-version","2018-03-28");
+	reader = new HeaderParser2();
+	reader.C(rawHeaders.K(), "\r\n");
+	reader.M(true);
+	while (reader.o()) {
+		h.S(reader.e());
+		int p = h.eM(':');
+		if (!(p < 0)) {
+			pair = new Header();
+			pair.C(h.K(),p);
+			h.eX(p+1);
+			h.x();
+			pair.e(h.K());
+			ico.Add(pair);
+		}
+		else
+			if (pair != null) {
+				h.x();
+				pair.l(" ");
+				pair.l(h.K());
+			}
+	}
+}
+ private void SignRequest(int type, string path)  {
+	TextBuffer2 method;
+	TextBuffer2 sign;
+	method = new TextBuffer2();
+	sign = new TextBuffer2();
+	WriteHttpMethod(type, method);
+	signer.R(accountName.K(),accessKey.K());
+	signer.W(method.K(), path, AdditionalHeaders, ico, sign);
+	GB(sign.K());
+}
+ private void ApplyRequestHeaders()  {
+	TextBuffer2 headers;
+	QueryParam entry;
+	int i;
+	headers = new TextBuffer2();
+	for (i = 0; (i) < (ico.Count); i++) {
+		entry = (QueryParam)ico[i];
+		headers.v(entry.x());
+		headers.v(": ");
+		headers.v(entry.I());
+		headers.v("\r\n");
+	}
+	base.ih(headers.K());
+}
+ protected internal override void ResetRequestState()  {
+	base.ResetRequestState();
+	base.GB("");
+	base.LX("");
+	base.ih("");
+	base.SetLastRequestText("");
+}
+ /// <summary>
+ /// Only responses carrying x-ms-error-code are turned into exceptions here. AuthenticationFailed
+ /// maps to code 603 and everything else to 600.
+ /// </summary>
+ protected internal override void OnRetryRequired()  {
+	TextBuffer2 error;
+	string value;
+
+	value = GetHeaderValue("x-ms-error-code");
+	if (!(base.W(value) > 0)) return;
+	error = new TextBuffer2();
+	try {
+		error.I("Server Error [%s]: ", value);
+		error.v(LO(te()));
+	}
+	catch (Exception) {
+	}
+	if (error.W() == 0) return;
+	if (error.eJ("AuthenticationFailed")) {
+		throw new ApiException(603,error.K());
+	}
+	throw new ApiException(600,error.K());
+}
+ protected internal override async System.Threading.Tasks.Task ReportErrorAsync(TextBuffer2 message)  {
+	TextBuffer2 small;
+
+	small = new TextBuffer2();
+	r();
+	try {
+		iev.p(message.K());
+		await iev.b();
+		U("/Error/Code");
+		small.I("Server Error [%s]", I());
+		if (await T("/Error/Message")) {
+			small.v(": ");
+			small.v(I());
+		}
+		if (await T("/Error/Reason")) {
+			small.v(" (Reason: ");
+			small.v(I());
+			small.r(')');
+		}
+		if (await T("/Error/HeaderName")) {
+			small.v(" (HeaderName: ");
+			small.v(I());
+			small.r(')');
+		}
+	}
+	catch (Exception) {
+		// If the error body cannot be parsed, the raw message text is used instead.
+		small.n(message.r());
+	}
+	if (small.eJ("AuthenticationFailed")) {
+		throw new ApiException(603,small.K());
+	}
+	throw new ApiException(600,small.K());
+}
+ public void FireResourceList(string name,string lastModified,string size,int type,string eTag,long length,string copyStatus)  {
+	if (eventSink != null)
+		eventSink.FireResourceList(name,lastModified,size,type,eTag,length,copyStatus);
+}
+ public void FireShareList(string name,string lastModified,string eTag,int quota)  {
+	if (eventSink != null)
+		eventSink.FireShareList(name,lastModified,eTag,quota);
+}
+ public override void FireFragmentComplete(int firstFragment,int lastFragment,bool[] completedFragments)  {
+	if (eventSink != null)
+		eventSink.FireFragmentComplete(firstFragment,lastFragment,completedFragments);
+}
+ } // FileShareService
+} // CloudStorage

@@ -1,0 +1,264 @@
+namespace CloudStorage {
+using System;
+using System.Threading.Tasks;
+
+internal partial class HttpRequestSender : FormUploader {
+public async Task<int>  b(byte[] buffer, int offset, int count)
+{
+System.Exception pendingError = null;
+// An empty buffer or zero count is the signal to end the connection, not a zero-length read; it
+// always returns 0.
+if ((buffer == null || buffer.Length == 0) || count == 0)
+    {
+try
+    {
+await oh(false);
+bgk.yV(false);
+await f(false, false);
+    }
+finally
+    {
+// Close runs in a finally so the stream is dropped even when shutdown fails; a Close error is
+// caught and kept, not thrown.
+try
+{
+ggs.Close();
+}
+catch (System.Exception ex) {
+pendingError = ex;
+}
+// Cleared so a later read starts a fresh GET instead of reusing a closed stream.
+ggs = null;
+    }
+return 0;
+    }
+if (! Am() && ggs == null)
+    {
+string httpMethod = "GET";
+foi = 1;
+await T(httpMethod);
+await p();
+c = await Ln(httpMethod);
+await d(c, 1);
+if (ggs == null)
+    {
+S();
+ggs = new ReadBlockingStream(awr, bgk);
+    }
+    await v(true, 0L);
+// Loops until the response state is read once; foj is set to 1 after the first pass so the loop
+// cannot repeat.
+while (Am() && foj == 0) {
+fpn = await I(0, ew());
+foj = 1;
+await oh(true);
+}
+    }
+// Reads are served only from the blocking stream; the request above is sent once, when no stream
+// exists yet.
+return ((ReadBlockingStream)(object)ggs).Read(buffer, offset, count);
+}
+
+public async Task<String>  p(String httpMethod)
+{
+return await p(httpMethod, true);
+}
+
+public async Task<String>  p(String httpMethod, bool includeRequestLine)
+{
+fqo = httpMethod;
+// Default port is 80 only when eJ() is 3, otherwise 443; a default port is left out of the Host
+// value and the proxy URL.
+bool isDefaultPort = fqh == 80;
+if (eJ() != 3)
+    {
+isDefaultPort = fqh == 443;
+    }
+    TextBuilder header = new TextBuilder();
+if (includeRequestLine)
+    {
+header.uz(String.Concat(httpMethod, " "));
+bool bypassProxy = ProxyData.C(ek(), foy, fqh, fox);
+if (fqv.D().Length > 0 && fqv.v(StringUtil2.my(fox, el)) != 3 && !bypassProxy)
+    {
+header.uz(String.Concat(fox, "://", foy));
+if (! isDefaultPort)
+    {
+header.uz(String.Concat(":", fqh.ToString()));
+    }
+    }
+    if (frb)
+    {
+header.uz(fow);
+}
+else
+    {
+header.uz(foz);
+    }
+    header.uz(String.Concat(" HTTP/", X == null || X.Length == 0 ? fpo : X, "\r\n"));
+    }
+// A custom header block starting with "host:" replaces the generated Host line; names under five
+// characters cannot match.
+string hostPrefix = fpm.Length > 4 ? fpm.Substring(0, 5) : "";
+bool hasHostHeader = StringUtil2.my(hostPrefix, "host:");
+if (! hasHostHeader && ! frb)
+    {
+header.uz(String.Concat("Host: ", foy));
+if (! isDefaultPort)
+    {
+header.uz(String.Concat(":", fqh.ToString()));
+    }
+    header.uz("\r\n");
+}
+if (fpg.Length > 0)
+    header.uz(String.Concat("Authorization: ", fpg, "\r\n"));
+if (fqv.a().Length > 0)
+    header.uz(String.Concat("Proxy-Authorization: ", fqv.a(), "\r\n"));
+if (fph.Length > 0)
+    header.uz(String.Concat("Accept: ", fph, "\r\n"));
+if (foq && fpi.Length > 0)
+    header.uz(String.Concat("Accept-Encoding: ", fpi, "\r\n"));
+if (fpj.Length > 0)
+    header.uz(String.Concat("From: ", fpj, "\r\n"));
+if (fpp.Length > 0)
+    header.uz(String.Concat("User-Agent: ", fpp, "\r\n"));
+if (h.Length > 0)
+    header.uz(String.Concat("If-Modified-Since: ", h, "\r\n"));
+if (fpk.Length > 0)
+    header.uz(String.Concat("Referer: ", fpk, "\r\n"));
+if (fpl.Length > 0)
+    header.uz(String.Concat("Pragma: ", fpl, "\r\n"));
+if (fpo.Equals("1.1") || fpo.Equals("2.0"))
+    {
+if (w.Length > 0)
+    header.uz(String.Concat("Range: bytes=", w, "\r\n"));
+if (! foo && ! fop && fqv.D().Length == 0)
+    {
+header.uz("Connection: close\r\n");
+}
+}
+else
+    if (fpo.Equals("1.0"))
+    {
+if (foo) header.uz("Connection: Keep-Alive\r\n");
+}
+if (eM.Length > 0)
+    {
+header.uz("Cookie: ").uz(eM).uz("\r\n");
+// A one-off cookie string is used for one request only and then cleared.
+eM = "";
+}
+else
+    if (fqr.Count > 0)
+    {
+// Stored cookies are joined with "; " into one Cookie header; this branch is skipped when a
+// one-off string was sent.
+header.uz("Cookie: ").uz(iK(0).ToString());
+int cookieCount = fqr.Count;
+for (int cookieIndex = 1; cookieIndex < cookieCount; cookieIndex++) {
+header.uz("; ").uz(iK(cookieIndex).ToString());
+}
+header.uz("\r\n");
+}
+Lg(header);
+bool hasBody = (fqk != null && fqk.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
+// Methods 2 and 5 always get body headers, even with no body, so servers see a length.
+if (hasBody || foi == 2 || foi == 5)
+    {
+if (foi != 1 && foi != 3 && foi != 6)
+    {
+if (Y())
+    {
+if (fql.Length > 0)
+    header.uz(String.Concat("Content-Type: ", fql, "\r\n"));
+if (! fos)
+    {
+if (!fra.J())
+    {
+header.uz(String.Concat("Content-Length: ", (fqk.Length + D()).ToString(), "\r\n"));
+}
+else
+    {
+header.uz("Content-encoding: gzip\r\n");
+// With gzip the Content-Length is the compressed size, not fqk.Length plus D().
+int compressedLength = await eQ();
+header.uz(String.Concat("Content-Length: ", compressedLength.ToString(), "\r\n"));
+}
+}
+else
+    {
+header.uz("Transfer-Encoding: chunked\r\n");
+}
+}
+else
+    {
+header.uz("Content-Length: 0\r\n"); // the protocol requires this header for some methods, but not all (i.e. when there is a content-type). some components can use GET or POST for the same resource, this just assumes the one that takes a body always does.
+}
+    }
+}
+if (fpm.Length > 0)
+    header.uz(fpm);
+header.uz("\r\n");
+return header.M();
+}
+
+public async Task<ObjectList2>  I(String httpMethod)
+{
+ObjectList2 headers = new ObjectList2();
+headers.Add((object)":method");
+headers.Add((object)httpMethod.ToUpper(System.Globalization.CultureInfo.InvariantCulture));
+headers.Add((object)":scheme");
+headers.Add((object)fox);
+headers.Add((object)":path");
+if (frb)
+    {
+headers.Add((object)fow);
+}
+else
+    {
+headers.Add((object)foz);
+}
+headers.Add((object)":authority");
+if (fqh == 80)
+    {
+headers.Add((object)foy);
+}
+else
+    {
+headers.Add((object)String.Concat(foy, ":", fqh.ToString()));
+}
+c = await Ln(httpMethod);
+// HTTP/2 takes its headers from the HTTP/1 text built without the request line, so both forms stay
+// in step.
+string headerText = await p(httpMethod, false);
+string[] headerLines = StringUtil2.mf(headerText, "\r\n");
+for (int lineIndex = 0; lineIndex < headerLines.Length; lineIndex  +=  1) {
+String line = headerLines[lineIndex];
+int colonIndex = line.IndexOf(":", System.StringComparison.Ordinal);
+if (colonIndex >= 0)
+    {
+string headerName = line.Substring(0, colonIndex).Trim();
+string headerValue = line.Substring(colonIndex + 1).Trim();
+// Host is dropped because :authority carries it.
+if (! StringUtil2.my(headerName, "Host"))
+    {
+headers.Add((object)headerName);
+headers.Add((object)headerValue);
+}
+    }
+}
+string joinedHeaders = "";
+for (int pairIndex = 0; pairIndex < headers.Count; pairIndex  +=  2) {
+joinedHeaders = String.Concat(new string[]{joinedHeaders, (string)headers[pairIndex], ": ", (string)headers[pairIndex + 1], "\r\n"});
+}
+c = awn.o(joinedHeaders);
+return headers;
+}
+
+public async Task<byte[]>  Ln(String httpMethod)
+{
+TextDecoder encoder = awn;
+string text = await LE(httpMethod);
+return encoder.o(text);
+}
+}}

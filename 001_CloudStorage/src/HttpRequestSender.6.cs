@@ -1,0 +1,349 @@
+using System;
+using System.IO;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+	internal partial class HttpRequestSender : FormUploader
+	{
+		/// <summary>
+		/// Sends one request: connects unless already connected, writes the headers, then the body
+		/// if any. A failure in the send phase resets the connection state and is rethrown wrapped
+		/// in ApiException.
+		/// </summary>
+		private async Task SendRequestAsync(string url, bool includeBody)
+		{
+			fqz.Clear();
+			fqs.I();
+			if (!Am())
+			{
+				Lq(url);
+			}
+			else
+			{
+				iT("Already Connected. Sending Request: " + url + " (HTTP " + fpo + ") to " + ew());
+			}
+
+			if (fqn.Length > 0)
+			{
+				// A non-empty fqn replaces the caller's URL for everything after connecting.
+				url = fqn;
+			}
+
+			if (!((ChatSession)this).en()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
+			if (!Am())
+			{
+				await fqg.l();
+				pJ("Remote Host IP: " + fqg.M(), "Info");
+			}
+
+			bool uploading = false;
+			long requestId = -1L;
+
+			try
+			{
+				long uploadSize = 0L;
+				if (includeBody && Y())
+				{
+					// Upload size is D() plus the post data length. Example: D() = 1000 and fqk of
+					// 24 bytes gives 1024.
+					uploadSize = D() + fqk.Length;
+				}
+
+				ObjectList2 headers = await fqg.x(fox, url, frb ? fow : foz);
+				// Taken just after the headers are built so the catch path and the later cleanup
+				// use the same id. It stays -1 if header building throws.
+				requestId = fqg.S();
+				c = await Ln(url);
+				string headerText = "";
+				for (int i = 0; i < headers.Count; i += 2)
+				{
+					headerText = headerText + (string)headers[i] + ": " + (string)headers[i + 1] + "\r\n";
+				}
+
+				c = awn.o(headerText);
+				pJ("Sending Headers", "Info");
+				if (frn >= 3)
+				{
+					headerText = dL(headerText);
+					pJ(headerText, "RequestHeaders");
+				}
+
+				// A chunked upload from ggq counts as uploading even when no size is known.
+				uploading = uploadSize > 0L || (fos && ggq != null);
+				// The last argument marks the header frame as ending the request only when no body
+				// follows.
+				await fqg.I(requestId, headers, !uploading);
+				if (uploading)
+				{
+					pp("Upload Size: " + uploadSize, "Info");
+					ggv[0].J = uploadSize;
+					ggu = 0L;
+					if (fpe.Length == 0 || fou) FireStartTransfer(0);
+					if (fqk.Length > 0)
+					{
+						pp("Preparing PostData", "Info");
+						await fqg.M(requestId, new BufferInputStream(fqk), true);
+					}
+
+					if (ggq != null)
+					{
+						await fqg.M(requestId, ggq, ((ChatSession)this).X);
+						if (((ChatSession)this).X)
+						{
+							// ggq is dropped only when X says the stream was handed over for
+							// disposal, so a stream that is kept can be reused.
+							ggq = null;
+						}
+					}
+					else if (((FormUploader)this).k != null && ((FormUploader)this).k.Length > 0)
+					{
+						try
+						{
+							await fqg.M(requestId, new StreamAdapter(new FileUploadStream(((FormUploader)this).k)), true);
+						}
+						catch (IOException ex)
+						{
+							throw new ApiException(ex, 151, "Cannot open AttachedFile: " + ApiException.b(ex));
+						}
+					}
+				}
+				else { if (fou) FireStartTransfer(0); }
+
+				pp("Request Sent", "Info");
+				await oh(true);
+				// Keeps reading until foj reaches 4 or the connection drops.
+				while (Am() && foj != 4)
+				{
+					await k();
+				}
+			}
+			catch (Exception ex)
+			{
+				fqg.n();
+				throw new ApiException(ex);
+			}
+
+			try
+			{
+				// Skipped when the id was never assigned.
+				if (requestId >= 0)
+				{
+					await fqg.W(requestId);
+				}
+
+				if (!foo) await fqg.I();
+				a();
+			}
+			finally
+			{
+				// Runs even if cleanup throws, so a started transfer always gets its end event
+				// under the same condition that started it.
+				if ((uploading && fpe.Length == 0) || fou) FireEndTransfer(0);
+			}
+		}
+
+		private async Task WriteChunkedBodyAsync(IAuthMethod stream, string fileName, bool disposeStream)
+		{
+			try
+			{
+				int count = 0;
+				// Chunk size comes from frd only in chunked mode with a positive frd. Otherwise it
+				// is 8192 bytes.
+				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
+				pp("Sending Body", "Info");
+				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				{
+					if (fos)
+					{
+						if (frn >= 3)
+						{
+							pJ(StringUtil2.Va(count) + "\r\n", "RequestBody");
+						}
+
+						// Each chunk is its size line, then the data, then a line break.
+						await ((FormUploader)this).p(StringUtil2.Va(count) + "\r\n", 1);
+					}
+
+					if (frn >= 3)
+					{
+						pJ(StringUtil2.S(buffer, 0, count), "RequestBody");
+					}
+
+					await ((ChatSession)this).J(buffer, 0, count, 2);
+					if (fos)
+					{
+						if (frn >= 3)
+						{
+							pJ("\r\n", "RequestBody");
+						}
+
+						await d(CharsetHolder.awe, 1);
+					}
+				}
+			}
+			catch (Exception ex)
+			{
+				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				throw new ApiException(ex, 151, text);
+			}
+			finally
+			{
+				if (disposeStream)
+				{
+					try
+					{
+						// IOException on disposal is swallowed so that it cannot hide an upload
+						// error.
+						stream.uy();
+					}
+					catch (IOException)
+					{
+					}
+				}
+			}
+		}
+
+		private async Task WriteStreamBodyAsync(IAuthMethod stream, string fileName, bool disposeStream)
+		{
+			try
+			{
+				pp("Sending Body", "Info");
+				int count = 0;
+				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
+				byte[] buffer = new byte[fqf.C()];
+				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				{
+					if (frn >= 3)
+					{
+						pJ(StringUtil2.Vm(StringUtil2.v(8, buffer, 0, count, true)), "RequestBody");
+					}
+
+					await fqf.H(buffer, 0, count, false);
+				}
+			}
+			catch (Exception ex)
+			{
+				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				throw new ApiException(ex, 151, text);
+			}
+			finally
+			{
+				if (disposeStream)
+				{
+					try
+					{
+						stream.uy();
+					}
+					catch (IOException)
+					{
+					}
+				}
+			}
+		}
+
+		private async Task ReceiveResponseAsync(Exception pendingError)
+		{
+			try
+			{
+				bgk.yV(true);
+				foj = 0;
+				await v(true, 0L);
+				while (Am() && foj == 0)
+				{
+					pp("Response Received", "Info");
+					fpn = await I(0, ew());
+					try
+					{
+						string statusCode = LM(fpn);
+						string reason = LO(fpn);
+						R(tQ(), int.Parse(statusCode.Trim()), reason);
+						pp("Status Line: " + fpn, "Info");
+					}
+					catch (Exception)
+					{
+						// On an unparsable status line, the raw line is fed back as body data and
+						// read to the end, so the thrown message can quote what was received.
+						foj = 2;
+						fol = 1;
+						JB(false);
+						await V(StringUtil2.mS(fpn + "\r\n", ew()), false);
+						oE(CharsetHolder.awa);
+						await oh(true);
+						while (Am() && foj == 2)
+						{
+							await k();
+						}
+
+						throw new ApiException(163, "Http protocol error. Cannot parse response code in \"" + ((ChatSession)this).h + "\".");
+					}
+
+					fpn = ((ChatSession)this).h;
+					fqs.I();
+					fqz.Clear();
+					foj = 1;
+					await oh(true);
+					while (Am() && foj == 1)
+					{
+						await k();
+					}
+				}
+
+				if (pendingError == null && awo != null)
+				{
+					throw awo;
+				}
+
+				// Waits until foj is 3, or until foi is 3 and foj is 2.
+				while (Am() && !(foj == 3 || (foi == 3 && foj == 2)))
+				{
+					await k();
+				}
+
+				if (foj != 3 && (foi != 3 || foj != 2))
+				{
+					// A closed connection with chunk state 2 or 3, or with bytes still expected
+					// (fom > 0) in mode 1, means the body was cut short.
+					if (fok == 3 || fok == 2)
+					{
+						throw new ApiException(164, "Connection was closed before all chunked data was received. Chunked data is incomplete.");
+					}
+
+					if (fok == 1 && fom > 0)
+					{
+						throw new ApiException(165, "Connection was closed before all data was received. Http response data is incomplete.");
+					}
+				}
+
+				pp("Transfer Complete", "Info");
+				iT("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
+				// pendingError is raised only when VH accepts the status line.
+				if (pendingError != null && StringUtil2.VH(fpn))
+				{
+					throw new ApiException(pendingError);
+				}
+
+				a();
+			}
+			finally
+			{
+				await oh(false);
+				bgk.yV(false);
+				int responseCode = -1;
+				try
+				{
+					responseCode = int.Parse(LM(fpn).Trim());
+				}
+				catch (Exception)
+				{
+				}
+
+				// A 401 or 407 challenge fires the end event here, and the event after the finally
+				// block also fires when the code returns normally.
+				if ((responseCode == 401 || responseCode == 407) && fpe.Length == 0) FireEndTransfer(1);
+			}
+
+			if (fpe.Length == 0) FireEndTransfer(1);
+		}
+	}
+}

@@ -1,0 +1,515 @@
+using System;
+
+#pragma warning disable CS1591, CS0108
+
+namespace CloudStorage
+{
+  internal partial class HttpRequestSender : FormUploader
+  {
+    public async global::System.Threading.Tasks.Task ProcessResponseEvent(int Phase, object Input)
+    {
+      if (Phase == 0)
+      {
+        string HeaderName = (string)((ObjectList2)Input)[0];
+        string HeaderValue = (string)((ObjectList2)Input)[1];
+        byte[] HeaderBytes = StringUtil2.Vf(HeaderName + ":" + HeaderValue);
+        fqs.l(HeaderBytes).J(CharsetHolder.awe);
+        if (frn >= 3) { pJ(StringUtil2.Vm(HeaderBytes), "ResponseHeaders"); }
+        K(HeaderName, HeaderValue);
+        HeaderName = null;
+        HeaderValue = null;
+        HeaderBytes = null;
+      }
+      else if (Phase == 1)
+      {
+        pp("Response: " + fpn, "Info");
+        int StatusCode = int.Parse(LM(fpn).Trim());
+        // fpr is set for 401 or 407 unless fov is set. While it is set, progress events are not
+        // raised for body bytes.
+        fpr = ((StatusCode == 401) || (StatusCode == 407)) && !fov;
+        if ((fok == 1 && fom == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
+        {
+          if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+          foj = 3;
+        }
+        if (fpe.Length == 0)
+        {
+          bool HasBody = ((FormUploader)this).n();
+          // Phase 1 keeps the body for 200 and 206, or for any status when w is non-empty.
+          if (StatusCode != 200 && (StatusCode != 206 && w.Length == 0))
+          {
+            HasBody = false;
+          }
+          if (HasBody)
+          {
+            // fol 2 sends body bytes through J. fol 1 writes them to fqt.
+            fol = 2;
+            if (((FormUploader)this).j.Length != 0)
+            {
+              try
+              {
+                ((FormUploader)this).r(eC());
+              }
+              catch (ApiException HeaderError)
+              {
+                D(HeaderError);
+                N(HeaderError);
+              }
+            }
+          }
+          else
+          {
+            fol = 1;
+          }
+          FireStartTransfer(1);
+        }
+      }
+      else if (Phase == 2)
+      {
+        byte[] BodyBuffer = (byte[])Input;
+        if (fpe.Length == 0)
+        {
+          int BodyLength = BodyBuffer.Length;
+          int BytesRead = BodyBuffer.Length;
+          if (fra.M() != null)
+          {
+            fra.g(BodyBuffer, 0, BodyBuffer.Length);
+            BodyBuffer = fra.a();
+            BytesRead = fra.l();
+            // When mO is off and the decoded count differs from the buffer length, fra.I() is used
+            // instead of fra.a().
+            if (!mO && BodyBuffer.Length != BytesRead)
+            {
+              BodyBuffer = fra.I();
+            }
+          }
+          if (frn >= 3)
+          {
+            pJ(StringUtil2.mH(BodyBuffer, BytesRead), "ResponseBody");
+          }
+          fon = fon + BodyLength;
+          // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
+          // raw length. fon always adds the raw length.
+          Q = Q + (!(fra.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
+          if (fol == 1)
+          {
+            int WriteLength = BytesRead;
+            if (fqp > 0)
+            {
+              // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
+              // already written and 300 read, only 100 are written. Once the cap is reached, the
+              // result is zero or negative and nothing is written.
+              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.H()));
+            }
+            if (WriteLength > 0)
+            {
+              fqt.p(BodyBuffer, 0, WriteLength);
+            }
+            if (mO) { fro = BytesRead; }
+            if (!fpr && BytesRead > 0)
+            {
+              await i(1, fon, BodyBuffer);
+            }
+          }
+          else if (fol == 2)
+          {
+            try
+            {
+              await J(BodyBuffer, 0, BytesRead, CharsetHolder.awa);
+              if (!fpr && BytesRead > 0)
+              {
+                await i(1, fon, CharsetHolder.awa);
+              }
+            }
+            catch (ApiException ReadError)
+            {
+              // Setting fol to 0 stops any further body writes after a failed copy.
+              fol = 0;
+              D(ReadError);
+              N(ReadError);
+            }
+          }
+        }
+        else
+        {
+          // When fpe is non-empty, body bytes are only counted, not stored.
+          fon = fon + BodyBuffer.Length;
+          Q = Q + BodyBuffer.Length;
+        }
+        BodyBuffer = null;
+      }
+      else if (Phase == 3)
+      {
+        foj = 4;
+        pp("Response Received", "Info");
+        iT("Response:" + fpn + ", " + tb().Length + " Bytes Transferred");
+        FireEndTransfer(1);
+      }
+    }
+
+    public async global::System.Threading.Tasks.Task ProcessReceivedData(byte[] Buffer, bool DisposeStream)
+    {
+      // With mO set, bji gives the valid byte count and the buffer may be longer than that.
+      int BytesRead = mO ? bji : Buffer.Length;
+
+      // When both fpo and X are "2.0", fqf handles the data entirely and none of the states below
+      // are used.
+      if (fpo.Equals("2.0") && X.Equals("2.0"))
+      {
+        await fqf.H(Buffer, BytesRead, DisposeStream);
+        return;
+      }
+
+      switch (foj)
+      {
+        case 1:
+          {
+            if (BytesRead > 0)
+            {
+              fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
+              string Line = StringUtil2.J(Buffer, 0, BytesRead);
+              string HeaderName = HeaderParser.q(Line);
+              string HeaderValue = HeaderParser.I(Line);
+
+              pJ(Line, "ResponseHeaders");
+              K(HeaderName, HeaderValue);
+              Line = null;
+              HeaderName = null;
+              HeaderValue = null;
+              break;
+            }
+            try
+            {
+              // An empty status, or a 1xx status other than 101, is an interim response. The
+              // states are reset so the next status line is read from scratch.
+              if (fpn.Length == 0 || (LM(fpn).StartsWith("1", StringComparison.Ordinal) && !LM(fpn).StartsWith("101", StringComparison.Ordinal)))
+              {
+                fok = 0;
+                foj = 0;
+                await oh(false);
+                return;
+              }
+            }
+            catch (ApiException FirstError)
+            {
+              N(FirstError);
+            }
+            int Index = int.Parse(LM(fpn).Trim());
+            fpr = ((Index == 401) || (Index == 407)) && !fov;
+            // No body is read for 204, 304 or 101, or when fok is 1 and fom is 0. foj 3 skips the
+            // body phase.
+            if ((fok == 1 && fom == 0) || ((Index == 204 || Index == 304)) || Index == 101)
+            {
+              if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+              foj = 3;
+              await v(true, 0);
+            }
+            else
+            {
+              foj = 2;
+              if (fpe.Length == 0)
+              {
+                bool Flag = ((FormUploader)this).n();
+                // The body is dropped only when the status is not 200, 201 or 206 and w is empty.
+                // Phase 1 uses the same test but without 201.
+                if (Index != 200 && Index != 201 && (Index != 206 && w.Length == 0))
+                {
+                  Flag = false;
+                }
+                if (Flag)
+                {
+                  fol = 2;
+                  if (((FormUploader)this).j.Length != 0)
+                  {
+                    try
+                    {
+                      ((FormUploader)this).r(eC());
+                    }
+                    catch (ApiException HeaderError)
+                    {
+                      D(HeaderError);
+                      N(HeaderError);
+                    }
+                  }
+                }
+                else
+                {
+                  fol = 1;
+                }
+                FireStartTransfer(1);
+              }
+              if (fok != 2)
+              {
+                // A read never asks for more than QP() bytes. When fok is 1 and fom is below QP(),
+                // exactly fom bytes are requested so the read stops at the end of the body.
+                if ((fok == 1) && (fom < QP()))
+                {
+                  await v(false, fom);
+                }
+                else
+                {
+                  await v(false, QP());
+                }
+              }
+            }
+            break;
+          }
+        case 2:
+          {
+            if (fok == 2 && DisposeStream)
+            {
+              if (BytesRead > 0)
+              {
+                try
+                {
+                  string ChunkLine = StringUtil2.J(Buffer, 0, BytesRead).Trim();
+                  if (frn >= 3)
+                  {
+                    pJ(ChunkLine, "ResponseBody");
+                  }
+                  // Removed chunk-extension for RFC 7230
+                  int Retries = ChunkLine.IndexOf(";", StringComparison.Ordinal);
+                  // Only a ';' after the first character cuts the line. A line that starts with
+                  // ';' is passed to S unchanged.
+                  if (Retries > 0)
+                  {
+                    ChunkLine = StringUtil2.K(ChunkLine, 0, Retries);
+                  }
+                  fom = S(ChunkLine, 16);
+                  // A zero size switches to state 4. There, each non-empty line is handled as a
+                  // trailer header, and an empty line sets foj to 3.
+                  if (fom == 0)
+                  {
+                    fok = 4;
+                  }
+                  else
+                  {
+                    fok = 3;
+                    await v(false, fom);
+                  }
+                  ChunkLine = null;
+                }
+                catch (ApiException ChunkError)
+                {
+                  try
+                  {
+                    // Errors from f are ignored here so that the chunk error is still passed to D.
+                    await f(false, false);
+                  }
+                  catch (ApiException)
+                  {
+                  }
+                  D(ChunkError);
+                }
+              }
+              else
+              {
+                // An empty chunk-size line reports error 164, and the state is not advanced.
+                ApiException ChunkSizeError = new ApiException(164, "Illegal or missing hexadecimal sequence in chunked-encoding.");
+                FireError(ChunkSizeError.U(), ChunkSizeError.Y());
+                D(ChunkSizeError);
+                ChunkSizeError = null;
+              }
+            }
+            else if (fok == 4)
+            {
+              if (BytesRead > 0)
+              {
+                fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
+                string HeaderLine = StringUtil2.J(Buffer, 0, BytesRead);
+                string HeaderKey = HeaderParser.q(HeaderLine);
+                string HeaderText = HeaderParser.I(HeaderLine);
+                pJ("Header: " + HeaderLine, "ResponseHeaders");
+                if (fpe.Length == 0)
+                {
+                  pC(HeaderKey, HeaderText);
+                }
+
+                HeaderLine = null;
+                HeaderKey = null;
+                HeaderText = null;
+              }
+              else
+              {
+                foj = 3;
+              }
+            }
+            else if (fok == 5)
+            {
+              // fom counts how many of the two bytes after a chunk's data are still due. After the
+              // subtraction, a single byte goes to index 1 - fom: with 2 due it lands at 0 (fom is
+              // now 1), and the next single byte lands at 1 (fom is now 0).
+              fom = fom - (int)Math.Min((long)BytesRead, fom);
+              if (BytesRead == 1)
+              {
+                fqu[(1 - ((int)fom))] = Buffer[0];
+              }
+              if (BytesRead > 1)
+              {
+                fqu[0] = Buffer[0];
+                fqu[1] = Buffer[1];
+              }
+              await r();
+            }
+            else
+            {
+              if (fpe.Length == 0)
+              {
+                int ChunkBytes = BytesRead;
+                if (fok == 3 || fok == 1)
+                {
+                  // In states 1 and 3, the byte count is clamped to the remaining fom so fom never
+                  // goes below zero.
+                  ChunkBytes = (int)Math.Min((long)ChunkBytes, fom);
+                  fom = fom - ChunkBytes;
+                }
+                int FinalSize = ChunkBytes;
+                if (fra.M() != null)
+                {
+                  if (fra.g(Buffer, 0, BytesRead))
+                  {
+                    Buffer = fra.a();
+                    BytesRead = fra.l();
+                    if (!mO && Buffer.Length != BytesRead)
+                    {
+                      Buffer = fra.I();
+                    }
+                  }
+                  else
+                  {
+                    // When fra.g returns false, nothing is counted or written. r() is still called
+                    // so reading continues.
+                    await r();
+                    return;
+                  }
+                }
+                // fon grows by the raw byte count, while Q grows by the length of the buffer after
+                // decoding.
+                fon = fon + FinalSize;
+                Q = Q + Buffer.Length;
+                if (frn >= 3)
+                {
+                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                }
+                if (fol == 1)
+                {
+                  ChunkBytes = BytesRead;
+                  if (fqp > 0)
+                  {
+                    // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
+                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.H()));
+                  }
+                  if (ChunkBytes > 0)
+                  {
+                    fqt.p(Buffer, 0, ChunkBytes);
+                  }
+                  if (mO) { fro = BytesRead; }
+                  if (!fpr && BytesRead > 0)
+                  {
+                    await i(1, fon, Buffer);
+                  }
+                }
+                else if (fol == 2)
+                {
+                  try
+                  {
+                    await J(Buffer, 0, BytesRead, CharsetHolder.awa);
+                    if (!fpr && BytesRead > 0)
+                    {
+                      await i(1, fon, CharsetHolder.awa);
+                    }
+                  }
+                  catch (ApiException CopyError)
+                  {
+                    // Same as in phase 2: after a failed copy, fol 0 stops further writes for the
+                    // rest of the body.
+                    fol = 0;
+                    D(CopyError);
+                    N(CopyError);
+                  }
+                }
+              }
+              else
+              {
+                // When fpe is non-empty, fom still has to shrink in states 1 and 3 so the chunk
+                // and body boundaries stay correct.
+                if (fok == 3 || fok == 1)
+                {
+                  fom = fom - (int)(Math.Min((long)BytesRead, fom));
+                }
+                fon = fon + BytesRead;
+                Q = Q + BytesRead;
+                if (frn >= 3)
+                {
+                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                }
+              }
+              await r();
+            }
+            break;
+          }
+      }
+    }
+
+    public async global::System.Threading.Tasks.Task RequestNextChunk()
+    {
+      switch (fok)
+      {
+        case 1:
+          {
+            // In state 1 a fom of zero means the whole body has been read, so the end is signalled
+            // with v(true, 0).
+            if (fom == 0)
+            {
+              foj = 3;
+              await v(true, 0);
+            }
+            else if (fom < QP())
+            {
+              await v(false, fom);
+            }
+            break;
+          }
+        case 3:
+          {
+            // Once a chunk's data is used up, the state moves to 5 and exactly two more bytes are
+            // requested. Case 5 then checks them against CharsetHolder.awe.
+            if (fom == 0)
+            {
+              fok = 5;
+              fom = 2;
+              fqu = new byte[2];
+              await v(false, 2);
+            }
+            else if (fom < QP())
+            {
+              await v(false, fom);
+            }
+            break;
+          }
+        case 5:
+          {
+            if (fom == 0)
+            {
+              // A mismatch raises an error but does not stop parsing. The state still returns to 2
+              // so the next chunk-size line is read.
+              if (!ByteBuffer3.S(fqu, CharsetHolder.awe))
+              {
+                ApiException ChunkError = new ApiException(164, "Malformed encoding found in chunked-encoding.");
+                FireError(ChunkError.U(), ChunkError.Y());
+                D(ChunkError);
+                ChunkError = null;
+              }
+              fok = 2;
+              await v(true, 0);
+            }
+            else if (fom < QP())
+            {
+              await v(false, fom);
+            }
+            break;
+          }
+      }
+    }
+  }
+}

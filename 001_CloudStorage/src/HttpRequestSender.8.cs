@@ -1,0 +1,431 @@
+using System;
+using System.Globalization;
+using System.IO;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+	internal partial class HttpRequestSender : FormUploader
+	{
+		internal async Task SendAsync(bool flush, long byteCount)
+		{
+			bool completed = QC();
+			await oh(false);
+			JB(flush);
+			oE(flush ? CharsetHolder.awe : CharsetHolder.awa);
+			bgk.yu((int)byteCount);
+			await oh(completed);
+		}
+
+		/// <summary>
+		/// Compresses the body only once, because a result already held in fra.S() is returned
+		/// unchanged. A body opened here from file path k is always disposed. On failure, error 305
+		/// is raised and null is returned.
+		/// </summary>
+		internal async Task<IAuthMethod> CompressPostDataAsync()
+		{
+			if (fra.S() == null)
+			{
+				try
+				{
+					IAuthMethod body = ggq;
+					bool shouldDispose = ((ChatSession)this).X;
+					if (body == null && !StringUtil2.VH(((FormUploader)this).k))
+					{
+						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));
+						shouldDispose = true;
+					}
+					try
+					{
+						await fra.C(fqk, body);
+					}
+					finally
+					{
+						if (shouldDispose)
+						{
+							try
+							{
+								body.uy();
+							}
+							catch (Exception)
+							{
+							}
+						}
+					}
+				}
+				catch (Exception compressException)
+				{
+					FireError(305, "Faield to compress the post data: " + ApiException.b(compressException));
+					return null;
+				}
+			}
+			return fra.S();
+		}
+
+		/// <summary>
+		/// Returns 0 when there is no body or compression fails.
+		/// </summary>
+		internal async Task<int> GetResponseLengthAsync()
+		{
+			try
+			{
+				IAuthMethod response = await CompressPostDataAsync();
+				return response == null ? 0 : response.uB();
+			}
+			catch (Exception)
+			{
+				return 0;
+			}
+		}
+
+		/// <summary>
+		/// A nonempty fpe is a redirect location. Mode j 1 always follows it, mode 2 follows it
+		/// only when K leaves the host fox unchanged, and any other mode ignores it. The method
+		/// returns true only when the redirect is taken.
+		/// </summary>
+		internal async Task<bool> CheckRedirectAsync(int redirectCount)
+		{
+			if (fpe.Length != 0)
+			{
+				bool isRedirect;
+				switch (j)
+				{
+					case 1:
+						isRedirect = true;
+						break;
+					case 2:
+						string[] originalHosts = new string[] { fox };
+						string[] currentHosts = new string[] { foy };
+						int[] ports = new int[] { fqh };
+						string[] paths = new string[] { foz };
+						string[] schemes = new string[] { fpf };
+						string[] queries = new string[] { l };
+						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
+						isRedirect = StringUtil2.my(fox, originalHosts[0]);
+						break;
+					default:
+						isRedirect = false;
+						break;
+				}
+				if (isRedirect)
+				{
+					// With redirectCount at 0, error 310 is reported in place of following the
+					// redirect.
+					if (redirectCount > 0)
+					{
+						bool[] flags = new bool[] { true };
+						t(fpe, flags);
+						if (flags[0])
+						{
+							D(null);
+							g(fpe, true);
+							await k();
+						}
+						return flags[0];
+					}
+					D(null);
+					D(new ApiException(310, "There were too many redirects."));
+					return false;
+				}
+			}
+			else
+			{
+				string responseCode = "";
+				try
+				{
+					responseCode = LM(fpn);
+				}
+				catch (Exception)
+				{
+				}
+				// With no location, a 3xx status other than 304 or 305 on GET, POST or HEAD is
+				// reported as error 151.
+				if (j != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
+				{
+					D(null);
+					D(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
+				}
+			}
+			return false;
+		}
+
+		/// <summary>
+		/// fpt is reset even when LC throws.
+		/// </summary>
+		internal async Task ResetStateAsync(int attempt)
+		{
+			try
+			{
+				await LC(attempt);
+			}
+			finally
+			{
+				fpt = 0;
+			}
+		}
+
+		/// <summary>
+		/// Method 0 only calls u. Otherwise this runs one request with the method codes 1 GET, 2
+		/// POST, 3 HEAD, 5 PUT, 6 DELETE, and 4 calls Z. It loops for as long as a redirect or
+		/// retry is taken, and foi holds the active method until the finally block clears it.
+		/// </summary>
+		internal async Task ExecuteRequestAsync(int method)
+		{
+			if (method == 0)
+			{
+				await u();
+				return;
+			}
+			// A nonzero foi means another request is still running, so this one is rejected.
+			if (foi != 0)
+			{
+				throw new ApiException(143, "Busy performing other action.");
+			}
+			pp("URL: " + ew(), "Info");
+			pJ("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
+			foi = method;
+			int retries = frc;
+			bool keepAlive = false;
+			try
+			{
+				bool redirected;
+				do
+				{
+					// Per-attempt state is cleared here, so a redirected pass does not reuse the
+					// previous response's headers, location or body.
+					G();
+					fqz.Clear();
+					fra.v();
+					fpn = "";
+					fpe = "";
+					ev = "";
+					foj = 0;
+					fqs.I();
+					to();
+					try
+					{
+						if (foi != 4)
+						{
+							await BuildAuthorizationAsync(true);
+							en();
+						}
+						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
+						{
+							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
+							D(new ApiException(160, errorMessage));
+						}
+						else if (foi != 4 && fpv.Length > 0 && fqv.k.Length == 0)
+						{
+							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
+							D(new ApiException(160, proxyErrorMessage));
+						}
+						else
+						{
+							switch (foi)
+							{
+								case 1:
+									await e("GET", false);
+									break;
+								case 2:
+									await e("POST", true);
+									break;
+								case 5:
+									await e("PUT", true);
+									break;
+								case 3:
+									await e("HEAD", false);
+									break;
+								case 6:
+									await e("DELETE", false);
+									break;
+								case 4:
+									Z();
+									return;
+							}
+						}
+					}
+					catch (ApiException failure)
+					{
+						D(new ApiException((Exception)failure));
+					}
+					// When the status is listed in frm and fri is set with ef() at 5, the next
+					// pass uses NTLM and a Negotiate header is dropped.
+					if (frm.Length > 0 && frm.Contains(LM(fpn)) && fri && ef() == 5)
+					{
+						if (fpg.ToLower(CultureInfo.InvariantCulture).StartsWith("negotiate", StringComparison.Ordinal))
+							fpg = "";
+						fpu = "NTLM";
+					}
+					// connectionClose ends up true only when foo is set and the response has no
+					// "Connection: close" header.
+					bool connectionClose = foo;
+					if (connectionClose)
+					{
+						MetadataEntry connectionHeader = HeaderParser.p(fqz, "Connection");
+						connectionClose = connectionHeader == null || !StringUtil2.my(connectionHeader.p(), "close");
+					}
+					bool[] flags = new bool[] { !connectionClose };
+					redirected = false;
+					bool needsRetry = false;
+					if (awo != null)
+					{
+						int statusCode = awo.U();
+						switch (statusCode)
+						{
+							case 151:
+							case 157:
+							case 32000:
+								// Following a redirect uses up one of the frc redirects allowed
+								// and resets fpt. Otherwise, when LK agrees, fpt counts another
+								// retry.
+								bool canRetry = await CheckRedirectAsync(retries);
+								if (canRetry)
+								{
+									retries--;
+									fpt = 0;
+									redirected = true;
+								}
+								else if (LK(flags))
+								{
+									fpt++;
+									redirected = true;
+									needsRetry = true;
+								}
+								break;
+							case 201:
+								flags[0] = true;
+								break;
+						}
+					}
+					// The connection is kept only when it is not closing, not flagged and no retry
+					// is pending. Flagged responses, such as code 201, are finished through f and
+					// then kept.
+					keepAlive = !(connectionClose || flags[0] || needsRetry);
+					if (flags[0])
+					{
+						await f(false, false);
+						keepAlive = true;
+					}
+					if (keepAlive)
+					{
+						while (Am() || (bgs != null && bgs.T()))
+						{
+							await k();
+						}
+					}
+				}
+				while (redirected);
+			}
+			finally
+			{
+				if (keepAlive)
+				{
+					await ((ChatSession)this).eh();
+				}
+				foi = 0;
+				((IConnectionSettings)this).S();
+				fpe = "";
+				fpu = "";
+				fpv = "";
+				fra.v();
+				g();
+			}
+			((CharsetHolder)this).v();
+		}
+
+		internal async Task BuildAuthorizationAsync(bool trace)
+		{
+			if (!f)
+			{
+				return;
+			}
+			frg = false;
+			int scheme = ggt;
+			// When frh is set and the server offered NTLM (fpu contains "ntlm", any case), scheme
+			// 5 (Negotiate) is downgraded to scheme 4 (NTLM).
+			if (frh && scheme == 5 && fpu.ToLower(CultureInfo.InvariantCulture).IndexOf("ntlm", StringComparison.Ordinal) > -1)
+			{
+				scheme = 4;
+			}
+			switch (scheme)
+			{
+				case 0:
+					fpg = "";
+					if (fpf.Length != 0 || l.Length != 0)
+					{
+						if (trace) pp("AuthScheme: Basic", "Info");
+						fpg = "Basic " + StringUtil2.q(1, fpf + ":" + l);
+					}
+					break;
+				case 1:
+					fpg = "";
+					// Digest needs a user name or password, plus either a server challenge (fpu)
+					// or fqc.
+					if ((fpf.Length != 0 || l.Length != 0) && (fpu.Length > 0 || fqc))
+					{
+						if (trace) pp("AuthScheme: Digest", "Info");
+						fqd.K(fpf, l);
+						fqd.g(fqo, eh(), eS());
+						fpg = fqd.C();
+					}
+					break;
+				case 4:
+					fpg = "";
+					// NTLM runs only on a server challenge, or when fpy is set and fpx is empty.
+					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
+					{
+						if (trace) pp("AuthScheme: NTLM", "Info");
+						fpg = fpw + " " + D(fpw, fpf, l, foy, fpx);
+						if (trace) pp(((ChatSession)this).S(), "Info");
+					}
+					break;
+				case 5:
+					fpg = "";
+					if (fpy || fpu.Length > 0)
+					{
+						if (trace) pp("AuthScheme: Negotiate", "Info");
+						string spn = ((ChatSession)this).eG();
+						// Falls back to "HTTP/" plus foy when eG gives no SPN.
+						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
+						if (frk || !StringUtil2.VH(frl.S()))
+						{
+							// Password l is passed to frl only when frl has neither an S value nor
+							// an e value.
+							if (StringUtil2.VH(frl.S()) && StringUtil2.VH(frl.e()))
+							{
+								frl.C(l);
+							}
+							frl.x(spn);
+							frl.p(fpf);
+							if (!StringUtil2.VH(bjj))
+							{
+								frl.b(bjj);
+							}
+							else
+							{
+								frl.b(foy);
+							}
+							frl.W(true);
+							await frl.cL();
+							fpg = StringUtil2.VY(frl.I());
+						}
+						else
+						{
+							fpg = D("Negotiate", fpf, l, spn, fpx);
+							if (trace) pp(((ChatSession)this).S(), "Info");
+						}
+						// frg is computed from the bare token, before the "Negotiate " prefix is
+						// added.
+						frg = TokenEncoder.b(fpg);
+						fpg = "Negotiate " + fpg;
+					}
+					break;
+			}
+			if (trace)
+			{
+				string header = dL(fpg);
+				pp("Authorization: " + header, "Info");
+			}
+		}
+	}
+}

@@ -1,0 +1,481 @@
+using System;
+using System.Linq;
+using System.Text;
+using System.Threading.Tasks;
+using System.IO;
+using System.Runtime.CompilerServices;
+
+namespace CloudStorage
+{
+internal partial class HttpRequestSender : TransferBase
+{
+    private sealed partial class SendRequestState : IAsyncStateMachine
+    {
+        /// <summary>
+        /// MoveNext starts the whole run and drops the returned task, so results and failures reach
+        /// the caller only through Builder.
+        /// </summary>
+        void IAsyncStateMachine.MoveNext()
+        {
+            _ = RunAsync();
+        }
+
+        private async Task RunAsync()
+        {
+            try
+            {
+                await SendAsync();
+            }
+            catch (Exception e)
+            {
+                // State -2 marks the machine finished; the fields are cleared before the builder
+                // is completed on both paths.
+                State = -2;
+                ResponseText = null;
+                PendingException = null;
+                Builder.SetException(e);
+                return;
+            }
+            State = -2;
+            ResponseText = null;
+            PendingException = null;
+            Builder.SetResult();
+        }
+
+        private async Task SendAsync()
+        {
+            // Counters and per request text are reset first so that nothing from an earlier
+            // request carries over.
+            Owner.ggv[1].J = 0L;
+            Owner.fpn = "";
+            Owner.fpu =  "";
+            Owner.fpv = "";
+            Owner.fqz .Clear();
+            Owner.fqs.I();
+            if (!Owner.Am())
+            {
+                Owner.Lq(Method);
+            }
+            else
+            {
+                Owner.iT("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.fpo + ") to " + Owner.ew());
+            }
+
+            // A nonempty fqn overrides the value passed in.
+            if (Owner.fqn.Length > 0) { Method = Owner.fqn; }
+
+            // When fpq is set, the request is handed to q in full and nothing below runs.
+            if (Owner.fpq)
+            {
+                Owner.m = false;
+                await Owner.q(Method, HasBody);
+                return;
+            }
+
+            if (!Owner.Am())
+            {
+                await Owner.p();
+                Owner.pJ("Remote Host IP: " + Owner.tu(), "Info");
+            }
+
+            CachedText = await Owner.LE(Method);
+            ResponseText = CachedText;
+            CachedText = null;
+            // The header text is encoded before any logging change, so the bytes sent are always
+            // the unaltered headers.
+            Owner.c = Owner.awn.o(ResponseText);
+            Owner.pJ("Sending Headers", "Info");
+            if (Owner.frn >= 3)
+            {
+                ResponseText = Owner.dL(ResponseText);
+                Owner.pJ(ResponseText, "RequestHeaders");
+            }
+
+            PendingException = null;
+            try
+            {
+                await Owner.d(Owner.c, 1);
+                if (Owner.fos) Owner.@or(true);
+                BytesSent = 0;
+                // When compression is active the chunk count from eQ is used as the upload size;
+                // otherwise the size is D() plus the post data length, for example 1000 + 24 gives
+                // 1024.
+                if (HasBody && Owner.Y())
+                {
+                    if (Owner.fra.J())
+                    {
+                        ChunkCount = await Owner.eQ();
+                        BytesSent = ChunkCount;
+                    }
+                    else
+                    {
+                        BytesSent = Owner.D() + Owner.fqk.Length;
+                    }
+                }
+
+                // A chunked request is still sent when the header text declares Transfer-Encoding
+                // chunked and no size is known, so a zero BytesSent does not skip the body in that
+                // case.
+                if (BytesSent > 0 || (Owner.fos && ResponseText.Contains("Transfer-Encoding: chunked")))
+                {
+                    Owner.pp("Upload Size: "  + BytesSent, "Info");
+                    Owner.ggv [0].J = BytesSent;
+                    Owner.ggu = 0;
+                    // Transfer events fire only when fpe is empty, unless fou forces them.
+                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    {
+                        Owner.FireStartTransfer(0);
+                    }
+
+                    if (Owner.fra.J())
+                    {
+                        Payload = await Owner.et();
+                        await Owner.D(Payload, "DeflateStream", true);
+                        Payload = null;
+                    }
+                    else
+                    {
+                        if (Owner.fqk.Length > 0)
+                        {
+                            Owner.pp("Preparing PostData", "Info");
+                            await Owner.D(new BufferInputStream(Owner.fqk), "PostData", true);
+                        }
+
+                        if (Owner.ggq != null)
+                        {
+                            // The upload stream is released only when X is true, so a stream that
+                            // is not closed here stays attached to the owner for reuse.
+                            await Owner.D(Owner.ggq, "UploadStream", ((ChatSession)Owner).X);
+                            if (((ChatSession)Owner).X)
+                            {
+                                Owner.ggq = null;
+                            }
+                        }
+                        else if (((TransferBase)Owner).k != null && ((TransferBase)Owner).k.Length > 0)
+                        {
+                            try
+                            {
+                                await Owner.D(new StreamAdapter(new FileUploadStream(((TransferBase)Owner).k)), "AttachedFile", true);
+                            }
+                            catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException2(IoFailure, 151, "Cannot open AttachedFile: " + ApiException2.ErrorMessage(IoFailure)); }
+                        }
+                    }
+
+                    // The zero-length chunk "0\r\n\r\n" ends a chunked body; it is written only in
+                    // chunked mode and only after every body part has been sent.
+                    if (Owner.fos)
+                    {
+                        await ((TransferBase)Owner).p("0\r\n\r\n", 1);
+                        Owner.pp("Sending Chunk: 0\r\n\r\n", "Info");
+                    }
+
+                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    {
+                        Owner.FireEndTransfer(0);
+                    }
+                }
+                else
+                {
+                    if (Owner.fou)
+                    {
+                        Owner.FireStartTransfer(0);
+                        Owner.FireEndTransfer(0);
+                    }
+                }
+
+                Owner.pp("Request Sent", "Info");
+            }
+            catch (Exception caught_e) {Failure = caught_e;PendingException = Failure;}
+            finally
+            {
+                await Owner.La(PendingException);
+                Owner.@or(false);
+            }
+
+            if (PendingException != null)
+            {
+                throw new ApiException2(PendingException);
+            }
+        }
+
+        void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
+        {
+        }
+    }
+
+    private sealed class ConnectState : IAsyncStateMachine
+    {
+        public int state;
+        public AsyncTaskMethodBuilder builder;
+        bool negotiatedHttp2;
+        public string requestUrl;
+        bool uploadPending;
+        string[] protocols;
+        int index;
+        long uploadSize;
+        public bool hasBody;
+        HeaderList2 requestBody;
+        HeaderList2 responseStream;
+        IOException ioError;
+        Exception failure;
+        public HttpRequestSender owner;
+        TaskAwaiter nonGenericAwaiter;
+        TaskAwaiter<HeaderList2> responseAwaiter;
+
+        void IAsyncStateMachine.MoveNext()
+        {
+            _ = RunAsync();
+        }
+
+        private async Task RunAsync()
+        {
+            try
+            {
+                await ConnectAsync();
+            }
+            catch (Exception e)
+            {
+                state = -2;
+                builder.SetException(e);
+                return;
+            }
+            state = -2;
+            builder.SetResult();
+        }
+
+        private async Task ConnectAsync()
+        {
+            owner.fqz.Clear();
+            owner.fqs.I();
+            if (!owner.Am())
+            {
+                owner.Lq(requestUrl);
+            }
+            else
+            {
+                owner.iT("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.fpo + ") to " + owner.ew());
+            }
+
+            if (owner.fqn.Length > 0) { requestUrl = owner.fqn; }
+
+            if (!owner.Am())
+            {
+                if (!SecureChannel.AlpnSupported) owner.aws = owner.aws | 4;
+                try
+                {
+                    await owner.p();
+                    owner.pJ("Remote Host IP: " + owner.tu(), "Info");
+                    if (owner.foo) owner.fqf.mk();
+                }
+                finally
+                {
+                    // Masking with ~4 clears only that one flag and leaves the other bits of aws
+                    // unchanged.
+                    owner.aws = owner.aws & ~4;
+                }
+            }
+
+            negotiatedHttp2 = false;
+            // A nonempty ALPN list means HTTP/2 is chosen only if one comma separated entry equals
+            // "h2" exactly.
+            if (((ChatSession)owner).b().Length > 0)
+            {
+                owner.pp("Received ALPN: " + ((ChatSession)owner).b(), "Info");
+                protocols = StringUtil2.mf(((ChatSession)owner).b(), ",");
+                index = 0;
+                for (; index < protocols.Length ; index++)
+                {
+                    if (protocols[index].Equals("h2"))
+                    {
+                        negotiatedHttp2 = true;
+                        break;
+                    }
+                }
+
+                protocols = null;
+            }
+            else
+            {
+                // With no ALPN result, HTTP/2 is assumed only when frj is set and en() is false.
+                if (owner.frj && !((ChatSession)owner).en())
+                {
+                    negotiatedHttp2 = true;
+                }
+            }
+
+            // Fallback needs fri; with it, en() allows HTTP/1.1, and otherwise the request fails
+            // with error 161.
+            if (!negotiatedHttp2)
+            {
+                if (!owner.fri) throw new ApiException2(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
+                if (((ChatSession)owner).en()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException2(161, "Plaintext URLs are not supported over HTTP/2.");
+                // The version is set to "1.1" before W so that the fallback request is sent as
+                // HTTP/1.1.
+                owner.X = "1.1";
+                await owner.W(requestUrl, hasBody);
+                return;
+            }
+
+            owner.JB(false);
+            owner.oE(NameComparer.awa);
+            uploadPending = false;
+            try
+            {
+                if (!owner.fqf.I())
+                {
+                    await owner.fqf.mm();
+                }
+
+                if (owner.fos) owner.@or(true);
+                uploadSize = 0;
+                if (hasBody && owner.Y())
+                {
+                    uploadSize = owner.D() + owner.fqk.Length;
+                }
+
+                responseStream = await owner.Lr(requestUrl);
+                requestBody = responseStream;
+                responseStream = null;
+                // The second argument is true only when there is no body to upload.
+                await owner.fqf.U(requestBody, uploadSize == 0);
+                // An upload also counts as pending for a chunked upload stream of unknown size,
+                // where uploadSize is zero.
+                uploadPending = uploadSize > 0 || (owner.fos && owner.ggq != null);
+                if (uploadPending)
+                {
+                    owner.pp("Upload Size: "  + uploadSize, "Info");
+                    owner.ggv [0].J = uploadSize;
+                    owner.ggu = 0;
+                    if (owner.fpe.Length == 0 || owner.fou)
+                    {
+                        owner.FireStartTransfer(0);
+                    }
+
+                    if (owner.fqk.Length > 0)
+                    {
+                        owner.pp("Preparing PostData", "Info");
+                        await owner.W(new BufferInputStream(owner.fqk), "PostData", true);
+                    }
+
+                    if (owner.ggq != null)
+                    {
+                        await owner.W(owner.ggq, "UploadStream", ((ChatSession)owner).X);
+                        if (((ChatSession)owner).X)
+                        {
+                            owner.ggq = null;
+                        }
+                    }
+                    else if (((TransferBase)owner).k != null && ((TransferBase)owner).k.Length > 0)
+                    {
+                        try
+                        {
+                            await owner.W(new StreamAdapter(new FileUploadStream(((TransferBase)owner).k)), "AttachedFile", true);
+                        }
+                        catch (IOException caught_e) {ioError = caught_e;throw new ApiException2(ioError, 151, "Cannot open AttachedFile: " + ApiException2.ErrorMessage(ioError)); }
+                    }
+
+                    // The empty write with the final flag set ends the request body.
+                    await owner.fqf.H(null, 0, 0, true);
+                }
+                else
+                {
+                    if (owner.fou) owner.FireStartTransfer(0);
+                }
+
+                owner.pp("Request Sent", "Info");
+                await owner.oh(true);
+                // Loops on k until the connection closes or foj reaches gbr.
+                while (owner.Am() && owner.foj != ug.gbr)
+                {
+                    await owner.k();
+                }
+
+                requestBody = null;
+            }
+            catch (Exception caught_e) {failure = caught_e;owner.fqf.mg();throw new ApiException2(failure);}
+
+            try
+            {
+                await owner.fqf.mO();
+                if (!owner.foo) owner.fqf.mk();
+                owner.a();
+            }
+            finally
+            {
+                // The end event runs in a finally block so it still fires when mO or the cleanup
+                // after it throws.
+                if ((uploadPending && owner.fpe.Length == 0) || owner.fou) owner.FireEndTransfer(0);
+            }
+        }
+
+        void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
+        {
+        }
+    }
+
+    private sealed class VersionDispatchState : IAsyncStateMachine
+    {
+        public int state;
+        public AsyncTaskMethodBuilder builder;
+        public bool useAlternate;
+        public HttpRequestSender owner;
+        TaskAwaiter awaiter;
+
+        void IAsyncStateMachine.MoveNext()
+        {
+            _ = RunAsync();
+        }
+
+        private async Task RunAsync()
+        {
+            try
+            {
+                // Only the exact version string "3.0" takes the fqg path; every other version goes
+                // through iz.
+                if (owner.fpo.Equals("3.0"))
+                {
+                    await owner.fqg.r(useAlternate);
+                }
+                else
+                {
+                    await owner.iz(useAlternate);
+                }
+            }
+            catch (Exception e)
+            {
+                state = -2;
+                builder.SetException(e);
+                return;
+            }
+            state = -2;
+            builder.SetResult();
+        }
+
+        void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
+        {
+        }
+    }
+
+    private sealed partial class ReadBodyState : IAsyncStateMachine
+    {
+        public int State;
+        public AsyncTaskMethodBuilder Builder;
+        bool UploadsBody;
+        long StreamHandle;
+        long UploadSize;
+        public string Url;
+        HeaderList2 Headers;
+        string HeaderText;
+        public bool HasBody;
+        HeaderList2 PendingHeaders;
+        byte[] ExtraBytes;
+        int HeaderIndex;
+        IOException IoError;
+        Exception Fault;
+        public HttpRequestSender Owner;
+        TaskAwaiter VoidAwaiter;
+        TaskAwaiter<HeaderList2> HeadersAwaiter;
+        TaskAwaiter<byte[]> BytesAwaiter;
+    }
+}
+}

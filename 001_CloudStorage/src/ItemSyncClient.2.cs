@@ -1,0 +1,619 @@
+using System;
+#pragma warning disable 0219, 0109, 1591
+namespace CloudStorage {
+using System.Threading.Tasks;
+internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+ public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] interrupt) {
+  if (eventListener != null)
+    eventListener.FireFragmentComplete(fragment, fragmentCount, interrupt);
+ }
+ public void FireItemList(string itemId, string name, string parentId, string path, string creator, int itemType, string created, string modified, string description, string hash, long size) {
+  if (eventListener != null)
+    eventListener.FireItemList(itemId, name, parentId, path, creator, itemType, created, modified, description, hash, size);
+ }
+ public void FireLinkList(string linkId, string uri, string title, int accessLevel, int maxDownloads, string expiration, string created, bool viewOnline, int downloads, int shareType, bool notify) {
+  if (eventListener != null)
+    eventListener.FireLinkList(linkId, uri, title, accessLevel, maxDownloads, expiration, created, viewOnline, downloads, shareType, notify);
+ }
+ public void FirePermissionList(string userId, string itemId, bool canUpload, bool canDownload, bool canView, bool canDelete, bool canManagePermissions, bool notifyOnUpload, bool notifyOnDownload, bool isOwner) {
+  if (eventListener != null)
+    eventListener.FirePermissionList(userId, itemId, canUpload, canDownload, canView, canDelete, canManagePermissions, notifyOnUpload, notifyOnDownload, isOwner);
+ }
+ public void FireUserList(string userId, string email, string firstName, string lastName, string company, string created) {
+  if (eventListener != null)
+    eventListener.FireUserList(userId, email, firstName, lastName, company, created);
+ }
+ private Task InitializeBaseAsync() {
+return base.ExecuteBaseAsync();
+ }
+ private Task<string> GetBaseValueAsync(CommandRequest request) {
+return base.ExecuteBaseRequestAsync(request);
+ }
+ private void StoreBaseValue(string value) {
+base.GB(value);
+ }
+ private void BuildUrl(int operation, TextBuffer2 url) {
+ AdditionalHeaders.Clear();
+ int queryIndex;
+ if (operation == 8) {
+  if (this.W(primaryItemId.K()) != 0) {
+   url.S(primaryItemId.K());
+  }
+  else {
+   url.S(fallbackItemId.K());
+  }
+ }
+ else {
+  url.S("https://[SUBDOMAIN].sf-api.com/sf/v3");
+  // Caller-supplied parameters are queued before the operation's own, so on the address they come
+  // first.
+  for (int i = 0; i < extraParams.Count; i++) {
+   QueryParam param = (QueryParam) extraParams[i];
+   AddHeader(param.x(), param.I());
+  }
+ }
+ // Query text already in the base or upload address is split off here and re-added as parameters,
+ // so the final loop writes it back with the switch's parameters under one '?' and '&'.
+ queryIndex = url.eM('?');
+ if (queryIndex > -1) {
+  StringList2 pairs = new StringList2();
+  ParseValues(url.ek(queryIndex + 1), "&", pairs);
+  url.n(0, queryIndex);
+  var pair = new TextBuffer2();
+  var value = new TextBuffer2();
+  for (int i = 0; i < pairs.U(); i++) {
+   pair.S(pairs.U(i));
+   int separator = pair.eM('=');
+   // A pair with no '=' or nothing after it gets an empty value; the name is then cut to the text
+   // before '='.
+   if (separator > 0 && separator < pair.W() - 1) {
+    value.S(pair.ek(separator + 1));
+   }
+   else {
+    value.D();
+   }
+   // With no '=', separator is -1, so this call gets a length of -1.
+   pair.n(0, separator);
+   AddHeader(pair.K(), value.K());
+  }
+ }
+ switch (operation) {
+   case 1:
+     url.v("/Items([ITEMID])/Copy");
+     AddHeader("targetid", folderId.K());
+     break;
+   case 2:
+     url.v("/Items([ITEMID])/Folder");
+     break;
+   case 3:
+   case 4:
+     url.v("/Items([ITEMID])");
+     AddHeader("forceSync", this.forceSync ? "true" : "false");
+     break;
+   case 5:
+     // An empty item id switches to path lookup, so the path is used only when no id is set.
+     if (itemId.W() != 0) {
+       url.v("/Items([ITEMID])");
+       AddHeader("includeDeleted", this.includeDeleted ? "true" : "false");
+     }
+     else {
+       url.v("/Items/ByPath");
+       AddHeader("path", itemPath.K());
+     }
+     break;
+   case 6:
+     url.v("/Items([ITEMID])/Children");
+AddHeader("includeDeleted", this.includeDeleted ? "true" : "false");
+     break;
+   case 7:
+     url.v("/Items([ITEMID])/Upload");
+     AddHeader("method", pB());
+     AddHeader("canResume", AutoCloseFlag ? "true" : "false");
+     AddHeader("fileName", fileName.K());
+     AddHeaderLong("fileSize", fileSize);
+     AddHeader("raw", "true");
+AddHeader("overwrite", this.Overwrite ? "true" : "false");
+     break;
+   case 8:
+     AddHeader("fmt", "json");
+     if (AutoCloseFlag) {
+       AddHeaderInt("index", chunkIndex);
+       AddHeaderLong("byteOffset", base.StartByte);
+       AddHeader("hash", chunkHash.K());
+       AddHeader("finish", uploadFinished ? "true" : "false");
+       AddHeaderIfValue("filehash", uploadFinished ? this.fileHash.K() : "");
+     }
+     break;
+   case 9:
+     url.v("/Items([ITEMID])/Download");
+     break;
+   case 10:
+   case 29:
+     url.v("/Shares");
+     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     break;
+   case 13:
+     url.v("/Shares([LINKID])");
+     AddHeader("includeExpired", this.includeExpiredLinks ? "true" : "false");
+     AddHeader("$expand", "Settings");
+     break;
+   case 11:
+     url.v("/Shares([LINKID])");
+     break;
+   case 14:
+     url.v("/Shares");
+     AddHeader("includeExpired", this.includeExpiredLinks ? "true" : "false");
+AddHeader("$expand", "Settings");
+     break;
+   case 15:
+     url.v("/Shares([LINKID])/items");
+     break;
+   case 12:
+     url.v("/Shares([LINKID])");
+     break;
+   case 16:
+     url.v("/Users");
+     break;
+   case 17:
+     url.v("/Users([USERID])");
+     AddHeader("completely", this.deleteUserCompletely ? "true" : "false");
+     break;
+   case 18:
+     url.v("/Users([USERID])");
+break;
+   case 19:
+     if (W(emailAddress.K()) == 0) {
+       url.v("/Users([USERID])");
+     }
+     else {
+       url.v("/Users");
+    AddHeader("emailaddress", emailAddress.K());
+     }
+     break;
+   case 20:
+     url.v("/Accounts/AddressBook");
+AddHeaderIfValue("type", userListType.K());
+     break;
+   case 21:
+   case 22:
+     url.v("/Items([ITEMID])/AccessControls");
+     AddHeader("recursive", recursive ? "true" : "false");
+     break;
+   case 23:
+   case 32:
+     url.v("/AccessControls(principalid=[USERID],itemid=[ITEMID])");
+     break;
+   case 24:
+     url.v("/Items([ITEMID])/AccessControls");
+     break;
+   case 25:
+     url.v("/Items/Search");
+     AddHeader("query", searchQuery.K());
+     AddHeaderInt("skip", searchSkip);
+     // Zero or a negative page size leaves the parameter off, so the server's default applies.
+     if (maxResults > 0)
+       AddHeaderInt("maxResults", maxResults);
+     break;
+   case 26:
+     url.v(customPath.K());
+     break;
+   case 27:
+     url.v("/Items([ITEMID])");
+     break;
+   case 28:
+     url.v("/Items([ITEMID])");
+     break;
+   case 30:
+     url.v("/Shares/Send");
+     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     break;
+   case 31:
+     url.v("/Shares/Request");
+     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     break;
+   case 33:
+     url.v("/Items([ITEMID])/BulkDelete");
+     AddHeader("deletePermanently", deletePermanently ? "true" : "false");
+     AddHeader("forceSync", this.forceSync ? "true" : "false");
+     break;
+ }
+ // Placeholders are replaced only after the path is built, so the ids fill any template chosen
+ // above, including a custom path.
+ url.r("[SUBDOMAIN]", subdomain.K());
+ url.r("[ITEMID]", itemId.K());
+ url.r("[LINKID]", linkId.K());
+ url.r("[USERID]", userId.K());
+ for (int i = 0; i < AdditionalHeaders.Count; i++) {
+  QueryParam param = (QueryParam) AdditionalHeaders[i];
+  // The first parameter opens the query with '?' and the rest join with '&'; the values come in
+  // the order they were added.
+  url.r((i > 0) ? '&' : '?');
+  url.eO(param.x());
+  url.r('=');
+  // Upload-chunk values are appended as they stand, while every other operation writes them
+  // through the same call that writes the names.
+  if (operation == 8) {
+    url.v(param.I());
+  }
+  else {
+    url.eO(param.I());
+  }
+ }
+ }
+ /// <summary>
+ /// Gives the HTTP verb for each operation code used in BuildUrl; any code not listed falls back to
+ /// GET, and code 26 uses the caller's custom method.
+ /// </summary>
+ private void SetHttpMethod(int operation, TextBuffer2 method) {
+  switch (operation) {
+    case 1:
+      method.S("POST");
+      break;
+    case 2:
+      method.S("POST");
+      break;
+    case 3:
+      method.S("DELETE");
+      break;
+    case 4:
+      method.S("PATCH");
+      break;
+    case 5:
+      method.S("GET");
+      break;
+    case 6:
+      method.S("GET");
+      break;
+    case 7:
+      method.S("POST");
+      break;
+    case 8:
+      method.S("POST");
+      break;
+    case 9:
+      method.S("GET");
+      break;
+    case 10:
+      method.S("POST");
+      break;
+    case 13:
+      method.S("GET");
+      break;
+    case 11:
+      method.S("DELETE");
+      break;
+    case 12:
+      method.S("PATCH");
+      break;
+    case 14:
+      method.S("GET");
+      break;
+    case 15:
+      method.S("GET");
+      break;
+    case 16:
+      method.S("POST");
+      break;
+    case 17:
+      method.S("DELETE");
+      break;
+    case 18:
+      method.S("PATCH");
+      break;
+    case 19:
+      method.S("GET");
+      break;
+    case 20:
+      method.S("GET");
+      break;
+    case 21:
+      method.S("POST");
+      break;
+    case 22:
+      method.S("PATCH");
+      break;
+    case 23:
+      method.S("GET");
+      break;
+    case 32:
+      method.S("DELETE");
+      break;
+    case 24:
+      method.S("GET");
+      break;
+    case 25:
+      method.S("GET");
+      break;
+    case 26:
+      method.S(customMethod.K());
+      break;
+    case 27:
+      method.S("PATCH");
+      break;
+    case 28:
+      method.S("GET");
+      break;
+    case 29:
+      method.S("POST");
+      break;
+    case 30:
+      method.S("POST");
+      break;
+    case 31:
+      method.S("POST");
+      break;
+    case 33:
+      method.S("POST");
+      break;
+    default:
+      method.S("GET");
+      break;
+  }
+ }
+ /// <summary>
+ /// Builds the JSON body for a share by hand. Type 0 lists items and any other value is treated as
+ /// a request; forEmail selects the send-by-email shape. Text values are inserted without escaping,
+ /// so quotes or backslashes in them change the JSON.
+ /// </summary>
+ private void BuildShareBody(int shareType, bool forEmail, LinkOptionsData options) {
+  shareBody.l();
+  shareBody.C("{\r\n");
+  shareBody.C("\"ShareType\":\"");
+  shareBody.C(shareType == 0 ? "Send" : "Request");
+  shareBody.C("\",\r\n");
+  if (shareType == 0) {
+    shareBody.C("\"Items\":[");
+    // Items go as bare id strings in the email form and as {"Id":...} objects otherwise; the last
+    // item closes the array. With no ids the array is never closed.
+    for (int i = 0; i < itemIds.U(); i++) {
+     shareBody.C(forEmail ? "\"" : "{\"Id\":\"");
+     shareBody.C(itemIds.U(i));
+     if (!(i == itemIds.U() - 1)) {
+       shareBody.C(forEmail ? "\"," : "\"},\r\n");
+     }
+     else {
+      shareBody.C(forEmail ? "\"],\r\n" : "\"}],\r\n");
+     }
+    }
+  }
+  else if (shareType == 1) {
+   if (forEmail) {
+    shareBody.C("\"FolderId\":\"");
+    shareBody.C(folderId.K());
+    shareBody.C("\",\r\n");
+   }
+   else {
+    shareBody.C("\"Parent\":{\"Id\":\"");
+    shareBody.C(folderId.K());
+    shareBody.C("\"},\r\n");
+   }
+  }
+  if (forEmail) {
+    shareBody.C("\"Emails\":[");
+    // The closing bracket is written only after the last address, so an empty email list leaves
+    // the array open.
+    for (int i = 0; i < emails.U(); i++) {
+      shareBody.C("\"");
+      shareBody.C(emails.U(i));
+      shareBody.C("\"");
+      if (!(i == emails.U() - 1)) {
+        shareBody.C(",");
+      }
+      else {
+        shareBody.C("],\r\n");
+      }
+    }
+    shareBody.C("\"Subject\":\"");
+    shareBody.C(subject.K());
+    shareBody.C("\",\r\n\"Body\":\"");
+    shareBody.C(messageBody.K());
+    shareBody.C("\",\r\n");
+  }
+  // Title and expiration appear only when set, so the server defaults stay in force.
+  if (W(options.S()) != 0) {
+   shareBody.C("\"Title\":\"");
+   shareBody.C(options.S());
+   shareBody.C("\",\r\n");
+  }
+  if (W(options.r()) != 0) {
+   shareBody.C("\"ExpirationDate\":\"");
+   shareBody.C(options.r());
+   shareBody.C("\",\r\n");
+  }
+  shareBody.C("\"ShareAccessLevel\":\"");
+  // An access level outside 0 to 3 writes an empty string.
+  switch (options.q()) {
+   case 0:
+    shareBody.C("Anonymous");
+    break;
+   case 1:
+    shareBody.C("RequireUserInfo");
+    break;
+   case 2:
+    shareBody.C("RequireLoginEmployeesAndClients");
+    break;
+   case 3:
+    shareBody.C("RequireLoginEmployeesOnly");
+    break;
+  }
+  shareBody.C("\",\r\n");
+  if (options.K()) {
+    shareBody.C("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\"},\r\n");
+  }
+  // MaxDownloads is the last field, so it alone carries no trailing comma.
+  shareBody.C("\"MaxDownloads\":\"");
+  shareBody.l(options.v());
+  shareBody.C("\"\r\n}");
+ }
+ /// <summary>
+ /// useCurrentIds builds the principal and item from the client's current ids instead of the
+ /// option's own; the principal id is written twice, once as Principal and once inside the
+ /// composite Id.
+ /// </summary>
+ private void BuildPermissionBody(TextBuffer2 body, PermissionOptionsData permission, bool useCurrentIds) {
+  body.D();
+  body.M("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.K() : permission.r(), useCurrentIds ? userId.K() : permission.r(), useCurrentIds ? itemId.K() : permission.b()});
+  body.M("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.l() ? "true" : "false", permission.M() ? "true" : "false", permission.I() ? "true" : "false", permission.e() ? "true" : "false", permission.a() ? "true" : "false"});
+  body.M(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.n() ? "true" : "false", permission.S() ? "true" : "false"});
+  // The message field is sent only while notification is on, even if a message has been set.
+  if (notifyOnPermission) {
+    body.v(",\r\n\"Message\":\"");
+    body.v(permissionMessage.K());
+    body.v("\"");
+  }
+  body.v("}");
+ }
+ internal async Task InitializeAndCompleteAsync() {
+  await InitializeBaseAsync();
+  J();
+ }
+ /// <summary>
+ /// Reads or writes a named setting. In the read form the value comes back as "True"/"False" or
+ /// text; in the write form the value is stored and an empty string is returned. Unknown names go
+ /// to eue when it handles them, then to the base class.
+ /// </summary>
+ internal async Task<string> ResolveParameterAsync(CommandRequest request) {
+ string result;
+ if (request.H("IncludeDeletedItems")) {
+   if (request.a()) {
+     result = this.includeDeleted ? "True" : "False";
+   }
+   else {
+     this.includeDeleted = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("IncludeExpiredLinks")) {
+   if (request.a()) {
+     result = includeExpiredLinks ? "True" : "False";
+   }
+   else {
+     includeExpiredLinks = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("DeleteUserCompletely")) {
+   if (request.a()) {
+     result = deleteUserCompletely ? "True" : "False";
+   }
+   else {
+     deleteUserCompletely = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("ListUsersType")) {
+   if (request.a()) {
+     result = userListType.K();
+   }
+   else {
+     userListType.S(request.U());
+     result = "";
+   }
+ }
+ else if (request.H("CreatePermissionNotify")) {
+   if (request.a()) {
+     result = notifyOnPermission ? "True" : "False";
+   }
+   else {
+     notifyOnPermission = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("CreatePermissionNotifyMessage")) {
+   if (request.a()) {
+     result = this.permissionMessage.K();
+   }
+   else {
+     this.permissionMessage.S(request.U());
+     result = "";
+   }
+ }
+ else if (request.H("DeleteChildItemsPermanently")) {
+   if (request.a()) {
+     result = deletePermanently ? "True" : "False";
+   }
+   else {
+     deletePermanently = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("ForceSync")) {
+   if (request.a()) {
+     result = this.forceSync ? "True" : "False";
+   }
+   else {
+     this.forceSync = request.T();
+     result = "";
+   }
+ }
+ else if (request.H("SearchPageSize")) {
+   if (request.a()) {
+     result = g().ToString() ?? "";
+   }
+   else {
+    U(request.J());
+     result = "";
+   }
+ }
+ else if (eue != null && eue.r(request)) {
+   result = await eue.p(request);
+ }
+ else if (request.H("LogLevel")) {
+   if (request.a()) {
+     result = await this.GetBaseValueAsync(request);
+   }
+   else {
+     await eue.p(request);
+     result = await this.GetBaseValueAsync(request);
+   }
+ }
+ else {
+   result = await this.GetBaseValueAsync(request);
+ }
+ return result;
+ }
+ internal async Task ApplyParameterAsync(string name, string value) {
+  SetHeaderIn(extraParams, name, value, false);
+ }
+ internal async Task CommitShareAsync() {
+  // The share state is turned to text and stored through the base class.
+  await eue.v(true);
+  ExtraBuffer.S(eue.M());
+  ExtraBuffer.T();
+  StoreBaseValue(ExtraBuffer.K());
+ }
+ internal async Task<string> CopyItemAsync(string sourceItemId, string targetFolderId) {
+  pd();
+  CheckNotEmpty(sourceItemId, "Item id must be set before calling this method.");
+  itemId.S(sourceItemId);
+  folderId.S(targetFolderId);
+  await ExecuteCommandAsync(1);
+  return etp.K();
+ }
+ internal async Task<string> CreateFolderAsync(string folderName, string parentId) {
+  pd();
+  CheckNotEmpty(folderName, "Folder name must be set before calling this method.");
+  // An empty parent id passes this check; only null is refused.
+  if (parentId == null)
+    throw new ApiException(202, "Parent id can not be null when calling this method.");
+  etq.S(folderName);
+  itemId.S(parentId);
+  await ExecuteCommandAsync(2);
+  return etp.K();
+ }
+ internal async Task<string> CreateLinkAsync(string ids) {
+  pd();
+  CheckNotEmpty(ids, "ItemIds must be set before calling this method.");
+  // The comma-separated ids are parsed into itemIds, which is cleared in the finally block even
+  // when the request fails, so ids never carry over to the next call.
+  ParseValues(ids, ",", itemIds);
+  try {
+    await ExecuteCommandAsync(10);
+  }
+  finally {
+    itemIds.Y();
+  }
+  return etn.K();
+ }
+}
+}

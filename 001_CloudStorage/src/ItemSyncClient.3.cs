@@ -1,0 +1,183 @@
+#region Import Directives
+using System;
+using System.IO;
+using System.Net.Sockets;
+using System.Runtime.CompilerServices;
+using System.Security;
+using System.Threading.Tasks;
+#endregion
+
+namespace CloudStorage {
+	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+		#region Dependencies
+
+		private async Task ListFolderAsync(string folderId)
+		{
+			pd();
+			if (folderId == null) throw new ApiException(202, "Folder id can not be null when calling this method.");
+			itemId.S(folderId);
+			await ExecuteCommandAsync(24);
+		}
+
+		private async Task SyncAsync()
+		{
+			pd();
+			await ExecuteCommandAsync(20);
+		}
+
+		private async Task SetItemParentAsync(string itemId, string parentId, string optionalId)
+		{
+			pd();
+			jy(itemId, "Item id must be set before calling this method.");
+			// Only null is rejected for the parent id, so an empty string is passed through.
+			if (parentId == null) throw new ApiException(202, "Parent id can not be null when calling this method.");
+			this.itemId.S(itemId);
+			folderId.S(parentId);
+			fileName.S(optionalId);
+			await ExecuteCommandAsync(27);
+		}
+
+		private async Task SearchItemAsync(string itemId)
+		{
+			pd();
+			searchQuery.S(itemId);
+			await ExecuteCommandAsync(25);
+		}
+
+		private async Task SendRequestAsync(string method, string path, string content)
+		{
+			pd();
+			if (method == null) throw new ApiException(202, "Invalid HTTP Method.");
+			// Only these six methods are accepted as given. Each comparison must return zero for a
+			// match, and any other non-empty name falls through to the error.
+			if (((CharsetHolder)this).C(method, "GET") == 0 || ((CharsetHolder)this).C(method, "POST") == 0 || ((CharsetHolder)this).C(method, "HEAD") == 0 || ((CharsetHolder)this).C(method, "PUT") == 0 || ((CharsetHolder)this).C(method, "DELETE") == 0 || ((CharsetHolder)this).C(method, "PATCH") == 0)
+			{
+				customMethod.S(method);
+			}
+			else if (((CharsetHolder)this).C(method, "") == 0)
+			{
+				customMethod.S("GET");
+			}
+			else
+			{
+				throw new ApiException(202, "Invalid HTTP Method.");
+			}
+			// The path is checked after the method, so a bad method is reported first even when
+			// the path is also empty.
+			if (W(path) == 0) throw new ApiException(202, "RequestPath must not be empty.");
+			customPath.S(path);
+			shareBody.v(content);
+			// Request options are set before command 26 runs, and the body is read into bodyBuffer
+			// only after the command completes.
+			U(false, -1L, false);
+			await ExecuteCommandAsync(26);
+			await a(bodyBuffer, false);
+			// The response text is passed on through a fresh buffer only when this check passes;
+			// otherwise nothing beyond the body read is done.
+			if (((ClientBase)this).S())
+			{
+				TextBuffer2 buffer = new TextBuffer2();
+				ce(buffer);
+				await Gs(buffer);
+			}
+		}
+
+		private async Task ProcessItemAsync(string itemId)
+		{
+			pd();
+			// The item id is checked against the same code that is later passed to
+			// ExecuteCommandAsync, so the two values must stay in step.
+			Y(itemId, 4);
+			this.itemId.S(itemId);
+			await ExecuteCommandAsync(4);
+		}
+
+		private async Task ProcessLinkAsync(string itemId)
+		{
+			pd();
+			Y(itemId, 12);
+			linkId.S(itemId);
+			await ExecuteCommandAsync(12);
+		}
+
+		private async Task UpdatePermissionAsync(int index, bool enabled)
+		{
+			pd();
+			// Rejects an index at or past the permission list count, so an index equal to
+			// esv.Count throws before any field is set. A negative index is not rejected here.
+			if (!(index < esv.Count)) throw new ApiException(202, "Invalid index.");
+			recursive = enabled;
+			ety = index;
+			await ExecuteCommandAsync(22);
+		}
+
+		private async Task UpdateUserAsync(string userId, string name, string email, string company, string title)
+		{
+			pd();
+			jy(userId, "User id must be set before calling this method.");
+			this.userId.S(userId);
+			y.S(name);
+			etl.S(email);
+			emailAddress.S(company);
+			V.S(title);
+			await ExecuteCommandAsync(18);
+		}
+
+		private async Task<string> CreateFileAsync(string fileName, string parentId)
+		{
+			// Starts as an empty string, but is overwritten by the value read from etp after pe()
+			// completes.
+			string item_id = "";
+			pd();
+			jy(fileName, "File name must be set before calling this method.");
+			if (parentId == null) throw new ApiException(202, "Parent id can not be null when calling this method.");
+			this.fileName.S(fileName);
+			itemId.S(parentId);
+			await pe();
+			item_id = etp.K();
+			return item_id;
+		}
+
+		private async Task AddItemAsync(string itemId)
+		{
+			ItemData item = new ItemData();
+			await J(itemId, item);
+			est.Add(item);
+			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+		}
+
+		private async Task AddLinkAsync(string linkId, bool notify)
+		{
+			LinkOptionsData link = new LinkOptionsData();
+			await n(linkId, link);
+			esu.Add(link);
+			// The link is always added to the list; the event fires only when notify is true.
+			if (notify) FireLinkList(link.J(), link.S(), link.x(), link.p(), link.q(), link.r(), link.n(), link.K(), link.v(), link.Y(), link.o());
+		}
+
+		private async Task AddUserAsync(string userId)
+		{
+			ContactFieldSink user = new ContactFieldSink();
+			await f(userId, user);
+			esw.Add(user);
+			FireUserList(user.Y(), user.S(), user.J(), user.e(), user.o(), user.b());
+		}
+
+		private async Task AddPermissionAsync(string permissionId)
+		{
+			PermissionOptionsData permission = new PermissionOptionsData();
+			await a(permissionId, permission);
+			esv.Add(permission);
+			FirePermissionList(permission.b(), permission.r(), permission.e(), permission.M(), permission.a(), permission.l(), permission.I(), permission.J(), permission.S(), permission.n());
+		}
+
+		private async Task FetchItemAsync(string itemId)
+		{
+			ItemData item = new ItemData();
+			await i(itemId, item);
+			est.Add(item);
+			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+		}
+		#endregion
+	}
+}

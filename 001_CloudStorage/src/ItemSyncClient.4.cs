@@ -1,0 +1,141 @@
+using System;
+using System.Threading.Tasks;
+
+namespace CloudStorage
+{
+  internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+  {
+    /// <summary>
+    /// Parses a CloudStorage list item from the json response
+    /// </summary>
+    /// <param name="itemId">The starting Id entry</param>
+    /// <param name="item">The list item</param>
+    private async Task PrepareItemAsync(string itemId, ItemDetailWriter item)
+    {
+      // Each field is set only when its lookup succeeds, so an entry missing from the response
+      // leaves that field untouched.
+      if (await t(itemId, "CreatorFirstName"))
+        item.x(I());
+      if (await t(itemId, "CreatorLastName"))
+        item.I(I());
+      if (await t(itemId, "CreationDate"))
+        item.M(I());
+      if (await t(itemId, "Description"))
+        item.H(I());
+      if (await t(itemId, "ExpirationDate"))
+        item.C(I());
+      if (await t(itemId, "id"))
+        item.K(I());
+      if (await t(itemId, "Name"))
+        item.a(I());
+      if (await t(itemId, "path"))
+        item.T(I());
+      if (await t(itemId, "odata.type"))
+        item.S(ParseItemType(I()));
+      if (await t(itemId, "FileSizeBytes"))
+        item.n(Z());
+
+      // The parent Id is read under a key built from itemId followed by "Parent/", not directly
+      // under itemId.
+      TextBuffer2 parentPath = new TextBuffer2();
+      parentPath.S(itemId);
+      parentPath.v("Parent/");
+
+      if (await t(parentPath.K(), "Id"))
+        item.p(I());
+    }
+
+    /// <summary>
+    /// Parses a CloudStorage shared link item from the json response
+    /// </summary>
+    /// <param name="itemId">The starting Id entry</param>
+    /// <param name="link">The shared link item</param>
+    private async Task SaveEntityAsync(string itemId, LinkOptionsData link)
+    {
+      if (await t(itemId, "Id"))
+        link.n(I());
+
+      if (await t(itemId, "Uri"))
+        link.XH(I());
+
+      if (await t(itemId, "Title"))
+        link.J(I());
+
+      if (await t(itemId, "ShareType"))
+        link.Z(ParseRequestType(I()));
+
+      if (await t(itemId, "ShareAccessLevel"))
+        link.H(ParseAccessLevel(I()));
+
+      if (await t(itemId, "CreationDate"))
+        link.q(I());
+
+      if (await t(itemId, "ExpirationDate"))
+        link.a(I());
+
+      if (await t(itemId, "IsViewOnly"))
+        link.U(v());
+
+      if (await t(itemId, "MaxDownloads"))
+        link.e(g());
+
+      // This key is a nested path under itemId rather than a top-level entry.
+      if (await t(itemId, "Settings/NotifyOnUse"))
+        link.T(v());
+
+      if (await t(itemId, "TotalDownloads"))
+        link.K(g());
+    }
+
+    /// <summary>
+    /// Parses a CloudStorage permission item from the json response
+    /// </summary>
+    /// <param name="itemId">The starting Id entry</param>
+    /// <param name="permission">The permission item</param>
+    private async Task SaveSessionAsync(string itemId, PermissionOptionsData permission)
+    {
+      TextBuffer2 idBuilder = new TextBuffer2();
+      TextBuffer2 nameBuilder = new TextBuffer2();
+      TextBuffer2 valueBuilder = new TextBuffer2();
+
+      if (await t(itemId, "CanUpload"))
+        permission.a(v());
+
+      if (await t(itemId, "CanDownload"))
+        permission.e(v());
+
+      if (await t(itemId, "CanView"))
+        permission.l(v());
+
+      if (await t(itemId, "CanDelete"))
+        permission.v(v());
+
+      if (await t(itemId, "CanManagePermissions"))
+        permission.M(v());
+
+      if (await t(itemId, "NotifyOnDownload"))
+        permission.J(v());
+
+      if (await t(itemId, "NotifyOnUpload"))
+        permission.S(v());
+
+      if (await t(itemId, "IsOwner"))
+        permission.I(v());
+
+      // Unlike the flags above, name and value below are always assigned, whatever this call put
+      // into idBuilder.
+      await SendBodyAsync(itemId, "Id", idBuilder);
+
+      nameBuilder.S(idBuilder.K());
+      valueBuilder.S(idBuilder.K());
+
+      // Both cut positions come from idBuilder, not from the copy being cut, so they index the Id
+      // text as read; the + 1 starts past the '=' found.
+      valueBuilder.n(idBuilder.eM('=') + 1, idBuilder.eM(','));
+      nameBuilder.C(idBuilder.el('=') + 1);
+
+      permission.n(nameBuilder.K());
+      permission.b(valueBuilder.K());
+    }
+  }
+}

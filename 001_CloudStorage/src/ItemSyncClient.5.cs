@@ -1,0 +1,274 @@
+using System;
+using System.IO;
+using System.Threading.Tasks;
+using System.Security;
+
+namespace CloudStorage {
+	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+		#region Methods (2) 
+
+			// Public Methods (2) 
+
+		public async Task LoadItemPropertiesAsync(string ItemId, ItemData Record)
+		{
+			// Each field is read only when the response has that property, so absent properties
+			// leave the record unchanged.
+			if (await t(ItemId, "CreatorFirstName")) Record.x(I());
+			if (await t(ItemId, "CreatorLastName")) Record.I(I());
+			if (await t(ItemId, "CreationDate")) Record.M(I());
+			if (await t(ItemId, "ItemID")) Record.K(I());
+			if (await t(ItemId, "DisplayName")) Record.a(I());
+			if (await t(ItemId, "Path")) Record.T(I());
+			if (await t(ItemId, "ItemType")) Record.S(py(I()));
+			if (await t(ItemId, "Size")) Record.n(Z());
+			if (await t(ItemId, "ParentID")) Record.p(I());
+		}
+
+		public async Task LoadContactPropertiesAsync(string ItemId, ContactFieldSink Record)
+		{
+			if (await t(ItemId, "Id")) Record.e(I());
+			if (await t(ItemId, "FirstName")) Record.K(I());
+			if (await t(ItemId, "LastName")) Record.H(I());
+			if (await t(ItemId, "Company")) Record.v(I());
+			if (await t(ItemId, "Email")) Record.p(I());
+			if (await t(ItemId, "CreatedDate")) Record.r(I());
+		}
+		
+		#endregion Methods 
+		#region Methods (2) 
+
+			// Public Methods (2) 
+
+		public async Task AccumulateItemPathsAsync(string Path)
+		{
+			TextBuffer2 pathBuilder;
+			int index;
+ 
+			esu.Clear();
+			pathBuilder = new TextBuffer2();
+			TextBuffer2 countBuffer = new TextBuffer2();
+
+			await SendBodyAsync(Path, "odata.count", countBuffer);
+
+			for (index = 0; index < countBuffer.o(); ++index)
+			{
+				pathBuilder.S(Path);
+				pathBuilder.v("value/[");
+				// Result indices in the path are one-based, so item 0 is addressed as value/[1]/.
+				pathBuilder.M(index + 1);
+				pathBuilder.v("]/");
+				await m(pathBuilder.K(), true);
+			}
+		}
+
+		public async Task CollectItemPathsAsync(string Path)
+		{
+			int index;
+			TextBuffer2 pathBuilder;
+
+			est.Clear();
+			pathBuilder = new TextBuffer2();
+			TextBuffer2 countBuffer = new TextBuffer2();
+
+			await SendBodyAsync(Path, "odata.count", countBuffer);
+
+			for (index = 0; index < countBuffer.o(); ++index)
+			{
+				pathBuilder.S(Path);
+				pathBuilder.v("value/[");
+				pathBuilder.M(index + 1);
+				pathBuilder.v("]/");
+				await pW(pathBuilder.K());
+			}
+		}
+
+		#endregion
+		#region Methods (3) 
+
+			// Private Methods (3) 
+
+		async Task CountPartialResultsAsync()
+		{
+			int index;
+			int resultCount;
+			TextBuffer2 pathBuilder;
+
+			est.Clear();
+			pathBuilder = new TextBuffer2();
+
+			// this is the number of items in the result page
+			v("/json/Results");
+			resultCount = C();
+
+			// advance the search offset while partial results remain, otherwise reset it
+			v("/json/PartialResults");
+			// While partial results remain, the skip grows by the page size, e.g. 50 then 100;
+			// otherwise the next search starts from zero.
+			if (v())
+			{
+				searchSkip = searchSkip + resultCount;
+			}
+			else
+			{
+				searchSkip = 0;
+			}
+
+			// iterate over the items in the result page
+			for (index = 0; index < resultCount; ++index)
+			{
+				// build the path of the current result item and process it
+				pathBuilder.S("/json/");
+				pathBuilder.v("Results/[");
+				pathBuilder.M(index + 1);
+				pathBuilder.v("]/");
+				await pI(pathBuilder.K());
+			}
+		}
+
+		async Task PageItemPathsAsync(string Path)
+		{
+			TextBuffer2 pathBuilder;
+			int index;
+
+			esw.Clear();
+			pathBuilder = new TextBuffer2();
+			TextBuffer2 countBuffer = new TextBuffer2();
+
+			await SendBodyAsync(Path, "odata.count", countBuffer);
+
+			for (index = 0; index < countBuffer.o(); ++index)
+			{
+				pathBuilder.S(Path);
+				pathBuilder.v("value/[");
+				pathBuilder.M(index + 1);
+				pathBuilder.v("]/");
+				await pU(pathBuilder.K());
+			}
+		}
+
+		async Task BatchItemPathsAsync(string Path)
+		{
+			TextBuffer2 pathBuilder;
+			int index;
+
+			esv.Clear();
+			pathBuilder = new TextBuffer2();
+			TextBuffer2 countBuffer = new TextBuffer2();
+
+			await SendBodyAsync(Path, "odata.count", countBuffer);
+
+			for (index = 0; index < countBuffer.o(); ++index)
+			{
+				pathBuilder.S(Path);
+				pathBuilder.v("value/[");
+				pathBuilder.M(index + 1);
+				pathBuilder.v("]/");
+				await pA(pathBuilder.K());
+			}
+		}
+		#endregion Methods 
+		#region Methods (2) 
+
+			// Private Methods (2) 
+
+		async Task RunSyncAsync()
+		{
+			bool flushed;
+			bool hasPendingData;
+
+			// A transfer counts as resumed only when auto close is on and some bytes were already
+			// sent; then the existing temporary file is reused.
+			hasPendingData = AutoCloseFlag && StartByte > 0;
+			fileSize = GetUploadSize(bodyBuffer);
+
+			flushed = false;
+			if (fileSize > 0 && IsEncryptionConfigured())
+			{
+				// prepare the temporary file unless a transfer is being resumed
+				if (!hasPendingData)
+				{
+					GenerateTempPath(jx);
+
+					await ProcessFileAsync(jx.K(), true, bodyBuffer, UploadStream);
+				}
+				flushed = true;
+
+				// use the size of the temporary file
+				fileSize = GetFileSize(jx.K());
+			}
+
+			ClearLogs();
+
+			LogRequestResponse = true;
+			try
+			{
+				// The start command runs only for a fresh upload; a resumed one skips it.
+				if (StartByte == 0)
+				{
+					await ExecuteCommandAsync(7);
+				}
+
+				if (AutoCloseFlag)
+				{
+					// The whole-file hash is computed once and kept across resumed calls until it
+					// is cleared at the end.
+					if (fileHash.W() == 0)
+						L(null, jx.K(), fileHash);
+					await TransferFileAsync(fileSize, bodyBuffer, jx.K());
+				}
+				else
+				{
+					await ExecuteCommandAsync(8);
+				}
+			}
+			finally
+			{
+				// Progress is ended here only when auto close is off.
+				if (!AutoCloseFlag) EndProgress();
+				LogRequestResponse = false;        
+			}  
+
+			// remove the temporary file if one was used
+			if (flushed)
+			{
+				// The temporary file is removed only after the transfer finished without throwing;
+				// an exception leaves it for a resume.
+				DeleteFileQuietly(jx.K());
+				jx.D();
+			}
+
+			ResetRequestState();
+
+			// Per-upload state is reset so the next upload starts with empty hashes, size zero and
+			// no finished flag.
+			eth.l();
+			chunkHash.D();
+			fileHash.D();
+
+			uploadFinished = false;
+
+			fileSize = 0;
+		}
+
+		async Task UpdateChunkProgressAsync(ByteBuffer2 Chunk, long TotalLength)
+		{
+			// Chunk index is the whole number of fragments already sent, e.g. StartByte 3000 with
+			// FragmentBufferSize 1024 gives chunk 2.
+			chunkIndex = (int)(StartByte / FragmentBufferSize);
+			// The chunk that covers the remaining bytes is marked as the last one before it is
+			// sent, e.g. total 3500, start 3072, fragment 1024 leaves 428, so this is the final
+			// chunk.
+			if (TotalLength - StartByte <= FragmentBufferSize)
+			{
+				uploadFinished = true;
+			}
+			L(Chunk, "", chunkHash);
+			eth.I(Chunk.b());
+			await ExecuteCommandAsync(8);
+			// The offset only advances after the send returns, so a failed send leaves StartByte
+			// at the start of the same chunk.
+			StartByte += Chunk.r();
+		}
+		#endregion Methods 
+	}
+}

@@ -1,0 +1,462 @@
+using CloudStorage;
+
+namespace CloudStorage
+{
+	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+	{
+		private LinkOptionsData shareSettings;
+		private PermissionOptionsData sessionInfo;
+		private bool notifyOnPermission;
+		private bool deletePermanently;
+		private bool deleteUserCompletely;
+		private ObjectList2 extraParams;
+		private ObjectList2 shareItems;
+		private ObjectList2 entityList;
+		private ObjectList2 linkList;
+		private ObjectList2 noteList;
+		private long totalBytes;
+		private bool forceSync;
+		private bool uploadFinished;
+		private int chunkIndex;
+		private int uploadedParts;
+		private bool includeDeleted;
+		private bool includeExpiredLinks;
+		private bool recursive;
+		private int searchSkip;
+		private int maxResults;
+		private long fileSize;
+		private OAuthAuthorizer oauthHelper;
+		private TextBuffer2 permissionMessage;
+		private ByteBuffer2 bodyBuffer;
+		private TextBuffer2 userListType;
+		private TextBuffer2 primaryItemId;
+		private TextBuffer2 subdomain;
+		private ByteBuffer2 shareBody;
+		private ByteBuffer2 checksumBuffer;
+		private TextBuffer2 baseUrl;
+		private TextBuffer2 fallbackItemId;
+		private TextBuffer2 folderId2;
+		private TextBuffer2 emailAddress;
+		private TextBuffer2 subject;
+		private TextBuffer2 messageBody;
+		private TextBuffer2 sessionToken;
+		private TextBuffer2 itemId;
+		private TextBuffer2 folderId;
+		private TextBuffer2 emailAddress2;
+		private TextBuffer2 linkId;
+		private TextBuffer2 uploadId;
+		private TextBuffer2 userId;
+		private TextBuffer2 tempPath;
+		private TextBuffer2 resolvedPath;
+		private TextBuffer2 fileName;
+		private TextBuffer2 chunkHash;
+		private TextBuffer2 fileHash;
+		private TextBuffer2 customMethod;
+		private TextBuffer2 itemPath;
+		private TextBuffer2 searchQuery;
+		private TextBuffer2 customPath;
+		private TextBuffer2 label;
+		private StringList2 itemIds;
+		private StringList2 emails;
+		private ContactFieldSink requestOptions;
+		private IItemOperations eventListener;
+		public ItemSyncClient(object aa, object ab)
+			: base(aa, ab)
+		{
+			shareSettings = new LinkOptionsData();
+			sessionInfo = new PermissionOptionsData();
+			extraParams = new ObjectList2();
+			shareItems = new ObjectList2();
+			entityList = new ObjectList2();
+			linkList = new ObjectList2();
+			noteList = new ObjectList2();
+			permissionMessage = new TextBuffer2();
+			bodyBuffer = new ByteBuffer2();
+			userListType = new TextBuffer2();
+			primaryItemId = new TextBuffer2();
+			subdomain = new TextBuffer2();
+			shareBody = new ByteBuffer2();
+			checksumBuffer = new ByteBuffer2();
+			baseUrl = new TextBuffer2();
+			fallbackItemId = new TextBuffer2();
+			folderId2 = new TextBuffer2();
+			emailAddress = new TextBuffer2();
+			subject = new TextBuffer2();
+			messageBody = new TextBuffer2();
+			sessionToken = new TextBuffer2();
+			itemId = new TextBuffer2();
+			folderId = new TextBuffer2();
+			emailAddress2 = new TextBuffer2();
+			linkId = new TextBuffer2();
+			uploadId = new TextBuffer2();
+			userId = new TextBuffer2();
+			tempPath = new TextBuffer2();
+			resolvedPath = new TextBuffer2();
+			fileName = new TextBuffer2();
+			chunkHash = new TextBuffer2();
+			fileHash = new TextBuffer2();
+			customMethod = new TextBuffer2();
+			itemPath = new TextBuffer2();
+			searchQuery = new TextBuffer2();
+			customPath = new TextBuffer2();
+			label = new TextBuffer2();
+			itemIds = new StringList2();
+			emails = new StringList2();
+			requestOptions = new ContactFieldSink();
+			eventListener = null;
+			// If the first argument does not implement IItemOperations, eventListener stays null.
+			if (aa is IItemOperations)
+			{
+				eventListener = (IItemOperations)aa;
+			}
+			oauthHelper = new OAuthAuthorizer(null, ab, this);
+			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
+			// The reset supplies the defaults right after construction, such as forceSync being
+			// true and maxResults being -1.
+			ResetState();
+		}
+		private void ResetState()
+		{
+			notifyOnPermission = false;
+			deletePermanently = false;
+			deleteUserCompletely = false;
+			totalBytes = 0L;
+			this.forceSync = true;
+			uploadFinished = false;
+			chunkIndex = 0;
+			this.includeDeleted = false;
+			includeExpiredLinks = false;
+			recursive = false;
+			searchSkip = 0;
+			maxResults = -1;
+			fileSize = 0L;
+			iS(1);
+			this.LX("application/json");
+			shareSettings.C();
+			permissionMessage.D();
+			sessionInfo.v();
+			requestOptions.C();
+			subdomain.D();
+			shareItems.Clear();
+			entityList.Clear();
+			userListType.D();
+			linkList.Clear();
+			primaryItemId.D();
+			noteList.Clear();
+			folderId2.D();
+			emailAddress.D();
+			subject.D();
+			this.messageBody.D();
+			sessionToken.D();
+			itemId.D();
+			folderId.D();
+			emailAddress2.D();
+			linkId.D();
+			uploadId.D();
+			userId.D();
+			tempPath.D();
+			fallbackItemId.D();
+			resolvedPath.D();
+			fileName.D();
+			shareBody.l();
+			bodyBuffer.l();
+			checksumBuffer.l();
+			chunkHash.D();
+			this.fileHash.D();
+			this.customMethod.D();
+			itemPath.D();
+			searchQuery.D();
+			customPath.D();
+			label.D();
+			baseUrl.D();
+			// The authorize endpoint is set again here, so a reset restores the same endpoint the
+			// constructor set.
+			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
+			itemIds.Y();
+			emails.Y();
+		}
+		public LinkOptionsData GetAccountInfo()
+		{
+			return shareSettings;
+		}
+		public void SetAccountInfo(LinkOptionsData aa)
+		{
+			shareSettings = aa;
+		}
+		public PermissionOptionsData GetSessionInfo()
+		{
+			return sessionInfo;
+		}
+		public void SetSessionInfo(PermissionOptionsData aa)
+		{
+			sessionInfo = aa;
+		}
+		public string GetAccountSubdomain()
+		{
+			return subdomain.K();
+		}
+		public void SetAccountSubdomain(string aa)
+		{
+			subdomain.S(aa);
+		}
+		public void SetBaseUrl(string aa)
+		{
+			// GB receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
+			// that same processed value.
+			baseUrl.S(aa);
+			baseUrl.T();
+			GB(baseUrl.K());
+		}
+		public string GetBaseUrl()
+		{
+			return baseUrl.K();
+		}
+		public ObjectList2 GetShareItems()
+		{
+			return shareItems;
+		}
+		public ObjectList2 GetEntityList()
+		{
+			return entityList;
+		}
+		public ObjectList2 GetLinkList()
+		{
+			return linkList;
+		}
+		public ObjectList2 GetNoteList()
+		{
+			return noteList;
+		}
+		/// <summary>
+		/// This list is never cleared by ResetState, so its contents survive a reset.
+		/// </summary>
+		public ObjectList2 GetItemList()
+		{
+			return extraParams;
+		}
+		public string GetAuthorizeUrl()
+		{
+			// The value is held in primaryItemId, which status 7 and ResetState both clear.
+			return primaryItemId.K();
+		}
+		public void SetAuthorizeUrl(string aa)
+		{
+			primaryItemId.S(aa);
+		}
+		public int GetRetryCount()
+		{
+			// Backed by searchSkip, which ResetState sets back to 0.
+			return searchSkip;
+		}
+		public void SetRetryCount(int aa)
+		{
+			searchSkip = aa;
+		}
+		public int GetChunkSize()
+		{
+			return maxResults;
+		}
+		public void SetChunkSize(int aa)
+		{
+			// -1 is the only value below 1 that is accepted, and it is also the value ResetState
+			// restores. So 0 or -5 throws error 202, while -1 and 1 are both stored.
+			if (aa != -1 && aa < 1)
+				throw new ApiException(202, "Invalid values.");
+			maxResults = aa;
+		}
+		public byte[] GetUploadBuffer()
+		{
+			return bodyBuffer.b();
+		}
+		public void SetUploadBuffer(byte[] aa)
+		{
+			bodyBuffer.I(aa);
+		}
+		public OAuthConfig GetConnectionInfo()
+		{
+			return oauthHelper.H();
+		}
+		/// <summary>
+		/// Only kinds 4 and 12 are looked up. Any other kind always throws, whatever the id is. An
+		/// empty id also throws, because both lookups return null for it.
+		/// </summary>
+		private void ValidateItemId(string aa, int ab)
+		{
+			switch (ab)
+			{
+			case 4:
+				if (FindShareItem(aa) != null)
+				{
+					return;
+				}
+				break;
+			case 12:
+				if (FindEntity(aa) != null)
+				{
+					return;
+				}
+				break;
+			}
+			TextBuffer2 ad = new TextBuffer2();
+			ad.I("Can't find id: \"%s\" in the list.", new object[]
+			{
+				aa
+			});
+			throw new ApiException(202, ad.K());
+		}
+		/// <summary>
+		/// Linear scan that returns the first match, so with duplicate ids the earlier entry wins.
+		/// An empty id returns null without scanning.
+		/// </summary>
+		private ItemDetailWriter FindShareItem(string aa)
+		{
+			if (W(aa) == 0)
+			{
+				return null;
+			}
+			for (int ad = 0; ad < shareItems.Count; ad++)
+			{
+				ItemDetailWriter af = (ItemDetailWriter)shareItems[ad];
+				if (base.C(aa, af.r()) == 0)
+				{
+					return af;
+				}
+			}
+			return null;
+		}
+		private LinkOptionsData FindEntity(string aa)
+		{
+			if (W(aa) == 0)
+			{
+				return null;
+			}
+			for (int ad = 0; ad < entityList.Count; ad++)
+			{
+				LinkOptionsData af = (LinkOptionsData)entityList[ad];
+				if (base.C(aa, af.J()) == 0)
+				{
+					return af;
+				}
+			}
+			return null;
+		}
+		private void EnsureSubdomainSet()
+		{
+			// The check runs on the current subdomain, so SetAccountSubdomain must come before any
+			// operation that calls this.
+			jy(subdomain.K(), "AccountSubdomain must be specified before performing this operation.");
+		}
+		private void ComputeMd5(ByteBuffer2 aa, string ab, TextBuffer2 ad)
+		{
+			K("md5", ab, aa, bodyBuffer, false, false, ad);
+		}
+		/// <summary>
+		/// Each status code clears only the state tied to it. Code 28 zeroes totalBytes, and codes
+		/// not listed here leave everything as it is.
+		/// </summary>
+		private void ResetBuffersForStatus(int aa)
+		{
+			switch (aa)
+			{
+			case 1:
+			case 2:
+			case 8:
+			case 16:
+				tempPath.D();
+				return;
+			case 7:
+				fallbackItemId.D();
+				primaryItemId.D();
+				return;
+			case 9:
+				bodyBuffer.l();
+				return;
+			case 10:
+			case 29:
+			case 30:
+			case 31:
+				uploadId.D();
+				return;
+			case 28:
+				totalBytes = 0L;
+				break;
+			default:
+				break;
+			}
+		}
+		/// <summary>
+		/// Both the full model type name and the short lowercase name are accepted. Unknown names
+		/// fall back to 0, so an unrecognized type cannot be told apart from a file.
+		/// </summary>
+		private int ParseItemType(string aa)
+		{
+			if (base.C(aa, "ShareFile.Api.Models.File") == 0 || base.C(aa, "file") == 0)
+			{
+				return 0;
+			}
+			if (base.C(aa, "ShareFile.Api.Models.Folder") == 0 || base.C(aa, "folder") == 0)
+			{
+				return 1;
+			}
+			if (base.C(aa, "ShareFile.Api.Models.Link") == 0 || base.C(aa, "link") == 0)
+			{
+				return 2;
+			}
+			if (base.C(aa, "ShareFile.Api.Models.Note") == 0 || base.C(aa, "note") == 0)
+			{
+				return 3;
+			}
+			if (base.C(aa, "ShareFile.Api.Models.SymbolicLink") == 0 || base.C(aa, "symboliclink") == 0)
+			{
+				return 4;
+			}
+			return 0;
+		}
+		/// <summary>
+		/// An unrecognized name maps to 0, the same code as "Send".
+		/// </summary>
+		private int ParseRequestType(string aa)
+		{
+			if (base.C(aa, "Send") == 0)
+			{
+				return 0;
+			}
+			if (base.C(aa, "Request") == 0)
+			{
+				return 1;
+			}
+			return 0;
+		}
+		/// <summary>
+		/// An unrecognized name maps to 0, the same code as "Anonymous".
+		/// </summary>
+		private int ParseAccessLevel(string aa)
+		{
+			if (base.C(aa, "Anonymous") == 0)
+			{
+				return 0;
+			}
+			if (base.C(aa, "RequireUserInfo") == 0)
+			{
+				return 1;
+			}
+			if (base.C(aa, "RequireLoginEmployeesAndClients") == 0)
+			{
+				return 2;
+			}
+			if (base.C(aa, "RequireLoginEmployeesOnly") == 0)
+			{
+				return 3;
+			}
+			return 0;
+		}
+		private string GetTransferMode()
+		{
+			if (ick)
+			{
+				return "streamed";
+			}
+			return "standard";
+		}
+	}
+}

@@ -1,0 +1,389 @@
+using System;
+using System.Globalization;
+using System.Net;
+
+namespace CloudStorage
+{
+	internal partial class OAuthClient : HttpRequestSender
+	{
+		public async System.Threading.Tasks.Task PostFormAsync(string connectionId, string request)
+		{
+			string path;
+			string query;
+			int pos;
+			string markup = null;
+
+			if (this.CachedTokenSource != null && !((object)CollectionUtil.i() == (object)this.CachedTokenSource))
+			{
+				this.CleanupHandler.Enqueue(connectionId, request);
+				this.WaitUntilComplete();
+				return;
+			}
+
+			path = request;
+			query = "";
+			pos = request.IndexOf("?", System.StringComparison.Ordinal);
+			if (pos > 0)
+			{
+				path = StringUtil2.K(request, 0, pos);
+				query = StringUtil2.md(request, pos + 1);
+			}
+			var succeeded = false;
+
+
+			StringList2 pairs = new StringList2();
+			this.v(query, "&", pairs);
+			this.hdr.Clear();
+			{
+				StringList2 pair = new StringList2();
+				int pairIndex;
+				for (pairIndex = 0; pairIndex < pairs.U(); pairIndex++)
+				{
+					pair.Y();
+					this.v(pairs.U(pairIndex), "=", pair);
+
+					// The AS may return a "key" with no "value".
+					if (pair.U() == 2)
+					{
+						pair.e(1, StringUtil2.T(pair.U(1)));
+						this.hdr.Add(new HttpHeader(pair.U(0), pair.U(1), false));
+					}
+				}
+			}
+
+			if (this.grantMode == 4)
+			{
+				
+				string key, value;
+				var headers = this.hdr;
+				int index;
+				for (index = 0; index < headers.Count; index++)
+				{
+					HttpHeader header = ((HttpHeader)headers[index]);
+					key = header.GetName().ToLower(CultureInfo.InvariantCulture);
+					value = header.GetValue();
+					if (key.Equals("tenant"))
+					{
+						this.Microsoft365AdminConsentTenant = value;
+					}
+					else if (key.Equals("admin_consent"))
+					{
+						succeeded = StringUtil2.my(value, "true");
+						this.hev = succeeded;
+					}
+					else if (key.Equals("error"))
+					{
+						this.Microsoft365AdminConsentError = value;
+					}
+					else if (key.Equals("error_description"))
+					{
+						this.Microsoft365AdminConsentErrorDesc = value;
+					}
+				}
+			}
+			else if (this.fg(1))
+			{
+				
+				if (path.Equals("/nsoftwareURLFragmentResolver"))
+				{
+					path = "/";
+					string key, value;
+					var headers = this.hdr;
+					int index;
+					for (index = 0; index < headers.Count; index++)
+					{
+						HttpHeader header = ((HttpHeader)headers[index]);
+						key = header.GetName().ToLower(CultureInfo.InvariantCulture);
+						value = header.GetValue();
+						if (key.Equals("access_token"))
+						{
+							this.a(value);
+							succeeded = true;
+						}
+						else if (key.Equals("refresh_token"))
+						{
+							this.T(value);
+						}
+						else if (key.Equals("token_type"))
+						{
+							this.n(value);
+						}
+						else if (key.Equals("expires_in"))
+						{
+							this.Y(value);
+						}
+						else if (key.Equals("code"))
+						{
+							this.r(value);
+						}
+					}
+				}
+				else
+				{
+					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.hdt.en() ? "https://" : "http://") + this.hdt.GetLocalHost() + ":" + this.hdt.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
+					string reply = "HTTP/1.1 200 OK\r\nContent-Length: " + page.Length + "\r\nContent-Type: text/html\r\n";
+					reply = reply + "\r\n" + page;
+					await this.hdt.SendDataAsync(connectionId, StringUtil2.Vu(reply));
+					return;
+				}
+			}
+			else
+			{
+				
+				var headers = this.hdr;
+				int index;
+				for (index = 0; index < headers.Count; index++)
+				{
+					HttpHeader header = ((HttpHeader)headers[index]);
+					if (OAuthClient.U((header.GetName()), "code"))
+					{
+						this.hdn = header.GetValue();
+						succeeded = true;
+						break;
+					}
+				}
+			}
+
+			bool isError = false;
+			if (path != null && !path.Equals("/"))
+			{
+				isError = true;
+			}
+
+			if (this.ResponseSuccessMarkup.Length == 0)
+			{
+				markup = await this.FetchStringAsync(this.ResponseSuccessHeading, this.ResponseSuccessMessage);
+				this.ResponseSuccessMarkup = markup;
+				markup = null;
+			}
+			if (this.ResponseFailureMarkup.Length == 0)
+			{
+				markup = await this.FetchStringAsync(this.ResponseFailureHeading, this.ResponseFailureMessage);
+				this.ResponseFailureMarkup = markup;
+				markup = null;
+			}
+
+
+			string[] responseHeaders = new string[]{"Content-Type: text/html\r\n"};
+			string[] responseBodies = new string[]{(succeeded ? this.ResponseSuccessMarkup : this.ResponseFailureMarkup)};
+			if (isError)
+			{
+				responseHeaders[0] = "HTTP/1.1 404 Not Found\r\nConnection: Close\r\n";
+				responseBodies[0] = "Not Found";
+			}
+
+			iT("Redirecting to the embedded web server with the QueryString: " + query);
+			this.RaiseReturnUrl(path, query, responseHeaders, responseBodies);
+			var response = responseHeaders[0];
+
+			if (!response.StartsWith("HTTP/", System.StringComparison.Ordinal))
+			{
+				response = "HTTP/1.1 200 OK\r\n" + response;
+			}
+
+			if (!response.EndsWith("\r\n", System.StringComparison.Ordinal))
+			{
+				response += "\r\n";
+			}
+
+			if (response.IndexOf("Content-Length", System.StringComparison.Ordinal) < 0)
+			{
+				response += "Content-Length: " + responseBodies[0].Length + "\r\n";
+			}
+
+			response += "\r\n" + responseBodies[0];
+
+			await this.hdt.SendDataAsync(connectionId, StringUtil2.Vf(response));
+			await this.hdt.CloseConnectionAsync(connectionId);
+			if (!isError)
+			{
+				this.hdt.SetEnabled2(false);
+				await this.hdt.RestartAsync();
+			}
+		}
+
+		public async System.Threading.Tasks.Task NotifyConnectedAsync(int connectionId, string endpoint)
+		{
+			if (this.eventSink != null) this.eventSink.FireConnected(connectionId, endpoint);
+		}
+		public async System.Threading.Tasks.Task NotifyDisconnectedAsync(int connectionId, string endpoint)
+		{
+			await this.ForwardBaseStatusAsync(connectionId, endpoint);
+			if (this.eventSink != null)
+			{
+				this.eventSink.FireDisconnected(connectionId, endpoint);
+			}
+		}
+
+	}
+
+	internal sealed class ClientSession : SecureServer
+	{
+		private OAuthClient client = null;
+		private bool enabled = false;
+		private TextBuffer2 buffer = new TextBuffer2();
+
+		public ClientSession(OAuthClient owner, object context) : base(owner, context)
+		{
+			client = owner;
+			JB(true);
+			oS(65536);
+		}
+		public void SetEnabled2(bool value)
+		{
+			this.enabled = value;
+		}
+		public bool IsEnabled()
+		{
+			return this.enabled;
+		}
+		public async System.Threading.Tasks.Task StartSession(string sessionName, int timeout)
+		{
+			await this.GetConnectionTimeout();
+
+			this.G();
+
+			if (!StringUtil2.VH(sessionName))
+				this.SetLocalHost(sessionName);
+
+			this.SetEnabled(true);
+			await this.ListenAsync(true);
+			await this.oh(true);
+		}
+		public async System.Threading.Tasks.Task GetConnectionTimeout()
+		{
+			this.enabled = false;
+			await this.oh(false);
+			await this.f(false, false);
+
+			while (!this.td())
+			{
+				await this.client.k();
+				await this.ReapIdleConnectionsAsync(20);
+			}
+
+			await this.ListenAsync(false);
+		}
+		protected internal override async System.Threading.Tasks.Task OnDataAsync(String clientId, byte[] data, bool isGet)
+		{
+			if ((this.enabled && data.Length > 0))
+			{
+				buffer.e(data);
+				if (!isGet)
+				{
+					return;
+				}
+				if ((buffer.eQ(("GET "))))
+				{
+					if ((((buffer.W() > 5) && (buffer.b(" ", 5) >= 0))))
+					{
+						buffer.n(4, buffer.ea(" "));
+						await this.client.PostFormAsync(clientId, buffer.K());
+					}
+					else
+					{
+						return;
+					}
+				}
+				buffer.D();
+			}
+		}
+		protected internal override bool HasConnectionSlot()
+		{
+			return true;
+		}
+		protected internal override void OnConnectionAttempt(string host, int port, bool[] accept)
+		{
+			accept[0] = true;
+		}
+	}
+
+	internal sealed class MessageBuffer
+	{
+		private OAuthClient owner = null;
+		private object lockObject = null;
+		private int pending = 0;
+		private ObjectList2 names = new ObjectList2();
+		private ObjectList2 values = new ObjectList2();
+
+		internal MessageBuffer(OAuthClient owner, object lockObject)
+		{
+			this.owner = owner;
+			this.lockObject = lockObject;
+		}
+		internal async System.Threading.Tasks.Task FlushAsync()
+		{
+			int pendingState;
+			pendingState = this.pending;
+			this.pending = 0;
+			int mode;
+			mode = pendingState;
+			if ((mode == 1))
+			{
+				var i = 0;
+				while (i < this.values.Count)
+				{
+					await this.owner.PostFormAsync((this.names[i]).ToString(), (this.values[i]).ToString());
+					i++;
+				}
+				this.values.Clear();
+				this.names.Clear();
+			}
+			CollectionUtil.i(this.lockObject);
+		}
+		internal bool IsEmpty()
+		{
+			return pending == 0;
+		}
+		internal void Enqueue(string name, string value)
+		{
+			pending = 1;
+			names.Add(name);
+			values.Add(value);
+		}
+	}
+
+	internal sealed class HttpHeader : CloneableBase2
+	{
+		private string name;
+		private string value;
+		private bool flag;
+
+		public HttpHeader() : this("", "", true)
+		{
+		}
+		public HttpHeader(string name, string value) : this(name, value, true)
+		{
+		}
+		public HttpHeader(string name, string value, bool flag)
+		{
+			this.name = name;
+			this.value = value;
+			this.flag = flag;
+		}
+		public String GetName()
+		{
+			return name;
+		}
+		public String GetValue()
+		{
+			return value;
+		}
+		public bool GetFlag()
+		{
+			return flag;
+		}
+		public void SetName(string a)
+		{
+			name = a;
+		}
+		public void SetValue(string a)
+		{
+			value = a;
+		}
+		public override Object Clone()
+		{
+			return MemberwiseClone();
+		}
+	}
+}

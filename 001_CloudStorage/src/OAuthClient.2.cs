@@ -1,0 +1,323 @@
+using System;
+
+namespace CloudStorage {
+	internal partial class OAuthClient : HttpRequestSender {
+		private async System.Threading.Tasks.Task PostFormAsync(string RequestBody, string RequestUrl, bool ReportErrors) {
+			ApiException PendingError = null;
+			string ResponseText = null;
+			// A failed request is held instead of thrown right away, so that an error body such as
+			// {"error":...} can still be read and reported.
+			try {
+				this.LF(StringUtil2.Vf(RequestUrl));
+				this.LX("application/x-www-form-urlencoded");
+				this.LW(RequestBody);
+				await this.LY(2);
+			} catch (ApiException CaughtError) {
+				PendingError = CaughtError;
+			}
+			ResponseText = this.awn.Y(this.tb());
+			// The held error is thrown at once only when there is no reply text to parse.
+			if (PendingError != null && OAuthClient.fD(ResponseText)) throw PendingError;
+			this.hdr.Clear();
+			ResponseText = ResponseText.Trim();
+			// The reply is accepted only if it is a JSON object. Any other text raises 811 and
+			// includes the raw reply.
+			if (ResponseText.StartsWith("{",StringComparison.Ordinal)) {
+				this.hdx.D();
+				this.hdx.b(true);
+				this.hdx.x(true);
+				await this.hdx.cM(ResponseText);
+				this.hdx.cY("/");
+				JsonNode Node = this.hdx.v.S();
+				while (Node != null) {
+					this.hdr.Add(new HttpHeader(Node.M(),Node.Z(),false));
+					Node = Node.n();
+				}
+			}
+			else {
+				throw new ApiException(811, "Unexpected response: " + ResponseText);
+			}
+			HttpHeader Field;
+			for (int Index = 0; Index < this.hdr.Count; Index++) {
+				Field = (HttpHeader)this.hdr[Index];
+				if (Field.GetFlag()) {
+					continue;
+				}
+				string FieldName = Field.x().ToLower(System.Globalization.CultureInfo.InvariantCulture);
+				if (FieldName.Equals("access_token")) {
+					this.a(Field.I());
+					string[] TokenParts = StringUtil2.mf(this.hdm,".");
+					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
+						// The payload segment is base64url without padding, so it is padded back
+						// to a multiple of 4. A 22-char segment gets "==" and a 23-char one gets
+						// "=". A length with remainder 1 is left as is.
+						if (TokenParts[1].Length % 4 == 2) {
+							TokenParts[1] += "==";
+						}
+						else if (TokenParts[1].Length % 4 == 3) {
+							TokenParts[1] += "=";
+						}
+						try {
+							this.JwtPayload = StringUtil2.VY(StringUtil2.b(TokenParts[1]));
+						} catch (Exception) {
+							// If the payload cannot be decoded, claim parsing is skipped. The
+							// access token set above is still kept.
+							continue;
+						}
+						this.JwtXPathSettings.D();
+						this.JwtXPathSettings.b(true);
+						this.JwtXPathSettings.x(true);
+						await this.JwtXPathSettings.cM(this.JwtPayload);
+					}
+				}
+				else if (FieldName.Equals("refresh_token")) {
+					this.T(Field.I());
+				}
+				else if (FieldName.Equals("token_type")) {
+					this.n(Field.I());
+				}
+				else if (FieldName.Equals("expires_in")) {
+					this.Y(Field.I());
+				}
+			}
+			if (ReportErrors) {
+				// With ReportErrors, a transport error takes priority over any "error" field in
+				// the body.
+				if (PendingError != null) throw PendingError;
+				string ErrorCode = this.fK("error");
+				if (!OAuthClient.fD(ErrorCode)) {
+					// Only grant mode 4 adds error_description to the message.
+					if (this.grantMode == 4) {
+						string ErrorDescription = this.fK("error_description");
+						throw new ApiException(811, "Error: " + ErrorCode + ((ErrorDescription.Length > 0) ? (", description: " + ErrorDescription) : ""));
+					}
+					else {
+						throw new ApiException(811, "Error: " + ErrorCode);
+					}
+				}
+			}
+		}
+
+		private async System.Threading.Tasks.Task AuthorizeAsync(bool allowMissingCode, bool ForceAuthorize) {
+			if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
+			// The local listener is started only when no redirect URI is set or authorization is
+			// forced. An existing redirect URI is never overwritten.
+			if (OAuthClient.fD(this.redirectUri) | ForceAuthorize) {
+				if (!this.hdt.M())
+				{
+					await this.fi();
+				}
+				if (OAuthClient.fD(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+			}
+			// After the first request, the authorization URL is regenerated on each call.
+			if (this.AuthorizationRequest) {
+				this.AuthorizationUrl = await this.fV();
+			}
+			this.AuthorizationRequest = true;
+			// These are one-element arrays so the LaunchBrowser handler can replace the URL and
+			// the browser argument. An empty argument means no browser is launched.
+			string[] BrowserLaunchArgs = new string[] { OAuthClient.pg() };
+			if (this.m == 3) BrowserLaunchArgs[0] = "";
+			string[] AuthUrls = new string[] { this.AuthorizationUrl };
+			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
+			this.AuthorizationUrl = AuthUrls[0];
+			if (!OAuthClient.fD(BrowserLaunchArgs[0])) {
+				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
+				OAuthClient.v(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
+			}
+			if (this.hdt.M()) {
+				this.hdt.J(true);
+				// The deadline is now plus BrowserResponseTimeout scaled by asy. A timeout of 0 or
+				// less means the wait has no limit.
+				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+				// The wait ends when the listener stops or hef is set.
+				while (this.hdt.x() && !this.hef) {
+					await this.k();
+					await this.hdt.k();
+					if (this.hef)
+					{
+						this.hdt.J(false);
+					}
+					// On timeout the listener is stopped and closed before 201 is thrown, so it is
+					// not left open.
+					if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+						this.hdt.J(false);
+						await this.fo();
+						throw new ApiException(201, "Timeout.");
+					}
+				}
+				// With ReuseWebServer the listener stays open for later calls.
+				if (!this.ReuseWebServer) {
+					await this.fo();
+				}
+			}
+			else if (!allowMissingCode) {
+				throw new ApiException(809, "The AuthorizationCode property must be set before calling this method.");
+			}
+		}
+
+		private async System.Threading.Tasks.Task EnsureTokenAsync() {
+			// Authorization runs only when there is neither an access token nor an authorization
+			// code.
+			if (OAuthClient.fD(this.hdm)) {
+				if (OAuthClient.fD(this.hdn)) {
+					await this.AuthorizeAsync(false, false);
+				}
+				await this.fm(false);
+			}
+		}
+
+		private async System.Threading.Tasks.Task ValidateAuthCodeAsync() {
+			if (OAuthClient.fD(this.hdm)) {
+				if (OAuthClient.fD(this.hdn))
+				{
+					// The authorization URL is still produced before failing, so the caller can
+					// read it and supply the code.
+					if (this.AuthorizationRequest) {
+						this.AuthorizationUrl = await this.fV();
+					}
+					this.AuthorizationRequest = true;
+					throw new ApiException(809, "The AuthorizationCode property must be set before calling this method.");
+				}
+				await this.fm(false);
+			}
+		}
+
+		private async System.Threading.Tasks.Task JwtAssertionAsync() {
+			// An existing access token makes building the assertion unnecessary.
+			if (!OAuthClient.fD(this.hdm)) {
+				return;
+			}
+			// For provider 1, empty issuer and subject default to P.
+			if (this.JwtServiceProvider == 1) {
+				if (StringUtil2.VH(this.JwtIssuer)) {
+					this.JwtIssuer = this.P;
+				}
+				if (StringUtil2.VH(this.JwtSubject)) {
+					this.JwtSubject = this.P;
+				}
+			}
+			this.y = "";
+			TextBuilder CurrentSegment = new TextBuilder();
+			OAuthClient.fX(CurrentSegment);
+			OAuthClient.M("typ", "JWT", CurrentSegment);
+			OAuthClient.M("alg", this.heq, CurrentSegment);
+			if (this.JwtServiceProvider == 1) {
+				CertificateHandle Certificate = new CertificateHandle(this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject);
+				OAuthClient.M("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.vN())), CurrentSegment);
+				Certificate = null;
+			}
+			OAuthClient.fY(CurrentSegment);
+			this.y = StringUtil2.W(14, CurrentSegment.M());
+
+			// iat is in seconds, derived from a millisecond clock value.
+			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
+			CurrentSegment = new TextBuilder();
+			OAuthClient.fX(CurrentSegment);
+			OAuthClient.M("iss", this.JwtIssuer, CurrentSegment);
+			OAuthClient.M("scope", this.f, CurrentSegment);
+			OAuthClient.M("aud", this.JwtAudience, CurrentSegment);
+			OAuthClient.M("iat", IssuedAtSeconds, CurrentSegment);
+			// exp is iat plus JwtValidityTime. For example, 1000 + 3600 gives 4600.
+			OAuthClient.M("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
+			OAuthClient.M("sub", this.JwtSubject, CurrentSegment);
+			OAuthClient.fY(CurrentSegment);
+			this.y += "." + StringUtil2.W(14, CurrentSegment.M());
+			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
+			// claims are built.
+			if (!OAuthClient.fD(this.heq) && StringUtil2.my(this.heq, "RS256")) {
+				this.y += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.y, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
+			}
+			else {
+				throw new ApiException(814, "Invalid JWT signature algorithm.");
+			}
+
+			await this.fm(false);
+		}
+
+		private async System.Threading.Tasks.Task BrowserLoginAsync() {
+			if (OAuthClient.fD(this.hdm)) {
+				if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
+				if (OAuthClient.fD(this.redirectUri)) {
+					if (!this.hdt.M())
+					{
+						await this.fi();
+					}
+					this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+				}
+				if (this.AuthorizationRequest) {
+					this.AuthorizationUrl = await this.fV();
+				}
+				this.AuthorizationRequest = true;
+				string[] BrowserArgs = new string[] { OAuthClient.pg() };
+				if (this.m == 3) BrowserArgs[0] = "";
+				string[] AuthUrls = new string[] { this.AuthorizationUrl };
+				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
+				this.AuthorizationUrl = AuthUrls[0];
+				if (!OAuthClient.fD(BrowserArgs[0])) {
+					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
+					OAuthClient.v(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
+				}
+				if (this.hdt.M()) {
+					this.hdt.J(true);
+					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+					while (this.hdt.x() && !this.hef) {
+						await this.k();
+						await this.hdt.k();
+						if (this.hef)
+						{
+							this.hdt.J(false);
+						}
+						if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+							this.hdt.J(false);
+							await this.fo();
+							throw new ApiException(201, "Timeout.");
+						}
+					}
+					if (!this.ReuseWebServer) {
+						await this.fo();
+					}
+				}
+			}
+		}
+
+		private async System.Threading.Tasks.Task PasswordGrantAsync() {
+
+			TextBuffer2 FormBody = new TextBuffer2();
+
+			FormBody.v("grant_type=password");
+			// When Username is set, P goes out as client_id. Otherwise P itself is sent as the
+			// username.
+			if (this.Username.Length > 0) {
+				FormBody.v("&client_id=");
+				FormBody.eO(this.P);
+				FormBody.v("&username=");
+				FormBody.eO(this.Username);
+			} else {
+				FormBody.v("&username=");
+				FormBody.eO(this.P);
+			}
+			FormBody.v("&password=");
+			FormBody.eO(this.hdq);
+			if (this.f.Length > 0) {
+				FormBody.v("&scope=");
+				FormBody.eO(this.f);
+			}
+			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.U(); FieldIndex++) {
+				FormBody.v("&");
+				FormBody.v(this.FormVarNames.U(FieldIndex));
+				FormBody.v("=");
+				FormBody.eO(this.FormVarValues.U(FieldIndex));
+			}
+			try {
+				this.ir((this.Username.Length > 0) ? this.Username : this.P);
+				this.@in(this.hdq);
+				await this.PostFormAsync(this.hds, FormBody.K(),true);
+			}
+			finally {
+				this.ir("");
+				this.@in("");
+			}
+		}
+	}
+}

@@ -1,0 +1,260 @@
+using System;
+using System.Threading.Tasks;
+using System.Security.Cryptography.X509Certificates;
+using System.Security.Cryptography;
+using CloudStorage;
+
+namespace CloudStorage {
+internal partial class OAuthClient: HttpRequestSender {
+  private async Task LookupTenantAsync() {
+    string url;
+    url = await fV();
+    #pragma warning disable CS0618
+    AuthorizationUrl = url;
+    #pragma warning restore CS0618
+    bool savedRequest = AuthorizationRequest;
+
+    // AuthorizationRequest is turned off only for this lookup and restored in finally, even if the
+    // call throws.
+    try {
+      AuthorizationRequest = false;
+      await b(false, true);
+    }
+    finally {
+      AuthorizationRequest = savedRequest;
+    }
+#pragma warning disable CS0618 // Type or member is obsolete
+    // An empty tenant after the lookup is reported as failure code 812.
+    if (Microsoft365AdminConsentTenant.Length == 0) throw new ApiException(812, "Failed to get tenant");
+#pragma warning restore CS0618 // Type or member is obsolete
+  }
+  private async Task SetParameterAsync(string name, string value) {
+    int index;
+
+    // Names are matched case-insensitively by lowercasing with the invariant culture.
+    name = name.ToLower(System.Globalization.CultureInfo.InvariantCulture);
+    index = Y(name, true);
+    if (index >= 0) ((HttpHeader)hdr[index]).SetValue(value);
+    else hdr.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
+  }
+  private async Task CheckDeviceCodeAsync() {
+    string url;
+
+    if (!fD(hdm)) return;
+    if (fD(hdn)) {
+      url = await fV();
+      #pragma warning disable CS0618
+      AuthorizationUrl = url;
+      #pragma warning restore CS0618
+      throw new ApiException(809, "DeviceUserCode must be set before calling this method.");
+    }
+    await pz();
+  }
+  private async Task<string> AcquireTokenAsync(bool interactive) {
+    string[] tokens = new string[] { "" };
+    string[] refreshTokens = new string[] { "" };
+    long[] timestamps = new long[1];
+    long[] lifetimes = new long[1];
+
+    await e(tokens, refreshTokens, timestamps, lifetimes);
+    H(M(), x(), l(), K(), T(), b(), tokens, refreshTokens, timestamps, lifetimes);
+    // A cached token is reused only while under 90% of its lifetime has passed; with a 3600 s
+    // lifetime that is 3,240,000 ms after the timestamp.
+    if ((0 < tokens[0].Length) && (MonotonicClock.v() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
+
+    if (interactive) {
+      if (fd()) {
+        g("https://oauth.nsoftware.example/oauth");
+        await fi();
+        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        fQ(redirect);
+      }
+      else if (!o().Equals("")) {
+        await fi();
+        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        fQ(redirect);
+      }
+    }
+
+    // Refresh only when a refresh token exists and the access token is missing or past the same
+    // 90% mark; otherwise a full grant runs.
+    if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.v() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
+      #pragma warning disable CS0618 // Type or member is obsolete
+      iT("Refreshing OAuth token.");
+      #pragma warning restore CS0618 // Type or member is obsolete
+      T(refreshTokens[0]);
+    }
+    else {
+      #pragma warning disable CS0618 // Type or member is obsolete
+      iT("Getting OAuth token.");
+      #pragma warning restore CS0618 // Type or member is obsolete
+    }
+
+    string header = await fl();
+    string token = header;
+    // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
+    if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.md(token, "Bearer ".Length);
+    timestamps[0] = MonotonicClock.v();
+    lifetimes[0] = pC();
+    #pragma warning disable CS0618 // Type or member is obsolete
+    iT(TextBuffer2.eQ("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
+    #pragma warning restore CS0618 // Type or member is obsolete
+    // The record is saved before the in-memory copy is updated.
+    await SaveTokenRecordAsync(fY(), token, S(), timestamps[0], lifetimes[0], true);
+    X(M(), x(), l(), K(), T(), b(), token, S(), timestamps[0], lifetimes[0]);
+
+    if (interactive && hdt.M()) await fo();
+    return token;
+  }
+  private async Task SaveTokenRecordAsync(string key, string accessToken, string refreshToken, long issuedAt, long expiresIn, bool save) {
+    // Each key in hfc owns four consecutive hfd entries (access token, refresh token, issue time,
+    // lifetime), so key index i maps to hfd slots i*4 through i*4+3.
+    int index = hfc.IndexOf(key);
+    if (index >= 0) {
+      // The four slots are removed highest first so earlier removals do not shift the positions
+      // still to be removed.
+      hfc.RemoveAt(index);
+      hfd.RemoveAt(index * 4 + 3);
+      hfd.RemoveAt(index * 4 + 2);
+      hfd.RemoveAt(index * 4 + 1);
+      hfd.RemoveAt(index * 4);
+    }
+    // A re-saved key moves to the end of both lists, keeping the one-key-to-four-entries
+    // alignment.
+    hfc.Add(key);
+    hfd.Add(accessToken);
+    hfd.Add(refreshToken);
+    hfd.Add(issuedAt.ToString() ?? "");
+    hfd.Add(expiresIn.ToString() ?? "");
+    if (save) await aa(key);
+  }
+  private async Task<string> BuildAuthorizationUrlAsync() {
+    string url;
+    TextBuffer2 buffer = new TextBuffer2();
+    int index;
+    HttpHeader header;
+
+    if (fD(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
+    if (grantMode != 4) {  // Not Admin Consent
+      if (fD(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
+      if (m == 2) {
+
+        await pR();
+        if (StringUtil2.VH(fK("verification_url"))) return fK("verification_uri");
+        return fK("verification_url");
+
+      }
+      buffer.S(O);
+      // Parameters are appended with '&' when ServerAuthURL already carries a query string,
+      // otherwise with '?'.
+      buffer.r(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
+      M("client_id", P);
+      if (StringUtil2.VH(heg)) M("response_type", fg(1) ? "token" : "code");
+      else M("response_type", heg);
+      M("redirect_uri", redirectUri);
+      M("scope", f);
+      M("state", w);
+      // The PKCE challenge is sent only for grant mode 0; the method name is added only for S256,
+      // other non-zero methods send the challenge alone.
+      if ((grantMode == 0) && (CodeChallengeMethod != 0)) {
+        M("code_challenge", fW());
+        if (CodeChallengeMethod == 2) M("code_challenge_method", "S256");
+      }
+    }
+    else {
+      // Admin consent uses a fixed endpoint and sends only client id, redirect and state plus
+      // flagged extra parameters.
+      buffer.S("https://login.microsoftonline.com/common/adminconsent?");
+      M("client_id", P);
+      M("redirect_uri", redirectUri);
+      M("state", w);
+    }
+    for (index = 0; index < hdr.Count; index++) {
+      header = (HttpHeader)hdr[index];
+      if (header.GetFlag()) {
+        buffer.eO(header.x());
+        buffer.r('=');
+        buffer.eO(header.I());
+        buffer.r('&');
+      }
+    }
+    // Drops the trailing separator; at least one '&' or '?' has always been written.
+    buffer.et(buffer.W() - 1);
+    url = buffer.K();
+
+    return url;
+  }
+  private async Task<string> GetAuthorizationHeaderAsync() {
+    string header;
+    hef = false;
+    if (fD(L)) {
+      if (m == 1) {
+        await ff();
+      }
+      else if (m == 2) {
+        await fQ();
+      }
+      else if (m == 4) {
+        await fN();
+      }
+      else if (m == 0 || m == 3) {
+        if (grantMode == 1) {
+          await fA();
+        }
+        else if (grantMode == 2) {
+          await fU();
+        }
+        else if (grantMode == 3) {
+          await fb();
+        }
+        else if (grantMode == 4) {
+          // Admin consent yields no token, so an empty header is returned.
+          await fj();
+          return "";
+        }
+        else {
+          await fp();
+        }
+      }
+    }
+    else {
+      await fm(true);
+    }
+    if (pb() && fD(hdm)) throw new ApiException(801, "The server did not return an access token.");
+    // Any non-zero token type is rejected; only Bearer is accepted.
+    if (hdz != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
+    if (EncodeBearerToken)
+        header = "Bearer " + StringUtil2.W(3, hdm);
+    else header = "Bearer " + hdm;
+    return header;
+  }
+  private async Task ClientCredentialsGrantAsync() {
+    TextBuffer2 body = new TextBuffer2();
+    body.v("grant_type=client_credentials");
+    if (f.Length > 0) {
+      body.v("&scope=");
+      body.eO(f);
+    }
+    for (int index = 0; index < FormVarNames.U(); index++) {
+      body.v("&");
+      body.v(FormVarNames.U(index));
+      body.v("=");
+      body.eO(FormVarValues.U(index));
+    }
+    // The client credentials are set just for this request and cleared in finally so later
+    // requests do not carry them.
+    try {
+      ir(P);
+      @in(hdq);
+      await e(hds, body.K(), true);
+    }
+    finally {
+      ir("");
+      @in("");
+    }
+  }
+  private async Task<string> ProcessAsync(string input) {
+    return fT(input);
+  }
+}
+}

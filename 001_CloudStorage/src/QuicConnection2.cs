@@ -1,0 +1,1991 @@
+namespace CloudStorage
+{
+    /// <summary>
+    /// Client-side QUIC connection: owns TLS, stream table, ack and loss tracking, congestion and
+    /// flow control, and a sender thread that drains queued packets and frames under syncLock.
+    /// state runs 0 (idle) → 1 (connecting) → 2 (after Retry) → 3 (handshake) → 4 (connected) → 5
+    /// (closing) → 7 (closed).
+    /// </summary>
+    internal class QuicConnection2 : ConnectionBase2
+    {
+        private mTO transport;
+        private long initialPacketNumber;
+        private bool reservedFlag;
+        internal TlsSession2 tls;
+        private TransportParameters2 localParams;
+        private TransportParameters2 peerParams;
+        private ConnectionIdSet connectionIds;
+        private StreamTable streams;
+        private AckTracker ackTracker;
+        private LossDetector2 lossDetector;
+        private RttEstimator2 rtt;
+        private CongestionController congestion;
+        private FlowController flowControl;
+        private bool isClosing;
+        private int state;
+        private System.Threading.Thread senderThread;
+        private int pendingSendLevel;
+        private bool sendEnabled;
+        private bool handshakeDone;
+        private bool handshakeAcked;
+        private System.Collections.Hashtable pendingStreamIds;
+        private ObjectList streamsToSend;
+        private ObjectList pendingFrames;
+        private ObjectList pendingPackets;
+        private bool initialKeyDiscarded;
+        private bool handshakeKeyDiscarded;
+        private long idleTimeoutMs;
+        private long lastSendTick;
+        private long lastActivityTick;
+        private byte[] destinationConnectionId;
+        private long defaultStreamWindow;
+        private long maxConnectionWindow;
+        private long streamReceiveWindow;
+        private long connectionReceiveWindow;
+        private bool keepAlive;
+        private bool logCongestionControl;
+        private bool logFlowControl;
+        private bool logRtt;
+        private bool logLossDetection;
+        private bool logReceivedPackets;
+        private bool useBidirectionalStream;
+        private int connectionTimeoutSeconds;
+        private int maxCloseDelaySeconds;
+        private PacketBuffer sendBuffer;
+        private CryptoReassembler initialCrypto;
+        private CryptoReassembler handshakeCrypto;
+        private ObjectList queuedHandshakePackets;
+        private ObjectList queuedAppPackets;
+        private long pendingStreamId;
+        private byte[] pendingData;
+        private int pendingOffset;
+        private int pendingLength;
+        private bool pendingFin;
+        private bool sendingInline;
+        private long pendingErrorCode;
+        public QuicConnection2(object owner, object context, mTO sharedTransport) : base(owner, context)
+        {
+            transport = null;
+            initialPacketNumber = 1;
+            reservedFlag = false;
+            this.tls = null;
+            localParams = new TransportParameters2();
+            this.peerParams = null;
+            connectionIds = new ConnectionIdSet();
+            streams = null;
+            ackTracker = null;
+            lossDetector = null;
+            rtt = new RttEstimator2();
+            congestion = null;
+            flowControl = null;
+            isClosing = false;
+            state = 0;
+            senderThread = null;
+            pendingSendLevel = 0;
+            sendEnabled = true;
+            this.handshakeDone = false;
+            handshakeAcked = false;
+            pendingStreamIds = new System.Collections.Hashtable();
+            streamsToSend = new ObjectList();
+            pendingFrames = new ObjectList();
+            pendingPackets = new ObjectList();
+            initialKeyDiscarded = false;
+            handshakeKeyDiscarded = false;
+            idleTimeoutMs = -1;
+            lastSendTick = -1;
+            this.lastActivityTick = -1;
+            destinationConnectionId = StringUtil.pkc;
+            defaultStreamWindow = 524288;
+            maxConnectionWindow = 15728640;
+            streamReceiveWindow = 524288;
+            connectionReceiveWindow = 6291456;
+            keepAlive = false;
+            logCongestionControl = true;
+            this.logFlowControl = true;
+            logRtt = true;
+            logLossDetection = true;
+            logReceivedPackets = true;
+            useBidirectionalStream = true;
+            connectionTimeoutSeconds = 0;
+            maxCloseDelaySeconds = 3;
+            sendBuffer = new PacketBuffer(new byte[1500]);
+            initialCrypto = new CryptoReassembler();
+            handshakeCrypto = new CryptoReassembler();
+            queuedHandshakePackets = new ObjectList();
+            queuedAppPackets = new ObjectList();
+            pendingStreamId = 0;
+            pendingData = null;
+            pendingOffset = 0;
+            pendingLength = 0;
+            pendingFin = false;
+            sendingInline = false;
+            pendingErrorCode = 0;
+            transport = sharedTransport;
+            ResetState();
+        }
+        public ObjectList GetStreams()
+        {
+            return streams.C();
+        }
+        public bool IsConnected()
+        {
+            return state == 4;
+        }
+        public void SetServerName(string serverName)
+        {
+            this.tls.v(serverName);
+        }
+        public int GetMaxPacketSize()
+        {
+            return localParams.G;
+        }
+        public long GetStreamReceiveWindow()
+        {
+            return streamReceiveWindow;
+        }
+        public long GetConnectionReceiveWindow()
+        {
+            return connectionReceiveWindow;
+        }
+        public override void ResetForReconnect()
+        {
+            connectionTimeoutSeconds = 0;
+            useBidirectionalStream = true;
+            maxCloseDelaySeconds = 3;
+            ResetState();
+        }
+        public void DisconnectIfConnected()
+        {
+            if (!this.IsConnected())
+                return;
+            PerformAction(1);
+        }
+        public long OpenBidirectionalStream()
+        {
+            QuicStream2 stream;
+            stream = streams.p(useBidirectionalStream, this.IsServerRole());
+            if (stream == null)
+            {
+                throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
+            }
+            return stream.S();
+        }
+        public long OpenUnidirectionalStream()
+        {
+            QuicStream2 stream = streams.p(false, this.IsServerRole());
+            if (stream == null)
+            {
+                throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
+            }
+            return stream.S();
+        }
+        public void SendOnStream(long streamId, byte[] data, int offset, int length)
+        {
+            if (data == null || data.Length == 0)
+                return;
+            QueueStreamData(streamId, data, offset, length, false);
+        }
+        public void QueueStreamData(long streamId, byte[] data, int offset, int length, bool fin)
+        {
+            this.pendingStreamId = streamId;
+            pendingData = data;
+            pendingOffset = offset;
+            pendingLength = length;
+            pendingFin = fin;
+            PerformAction(2);
+        }
+        public void SendStreamDataInline(long streamId, byte[] data, int offset, int length, bool fin)
+        {
+            sendingInline = true;
+            try
+            {
+                QueueStreamData(streamId, data, offset, length, fin);
+            }
+            finally
+            {
+                sendingInline = false;
+            }
+        }
+        public void CloseStream(long streamId, long errorCode)
+        {
+            this.pendingStreamId = streamId;
+            pendingErrorCode = errorCode;
+            PerformAction(4);
+        }
+        public void ConnectTo(string host, int port)
+        {
+            if (this.IsConnected())
+                return;
+            jV(host);
+            this.jy(port);
+            PerformAction(0);
+        }
+        internal override void CheckIdleTimeout(int timeout)
+        {
+            base.CheckIdleTimeout(timeout);
+            // Only checked once an idle timeout is negotiated and activity has been seen. Activity
+            // is reset to 0 before throwing so the error is raised once.
+            if (idleTimeoutMs > 0 && this.lastActivityTick > 0)
+            {
+                if (idleTimeoutMs + this.lastActivityTick < ArrayUtil.p())
+                {
+                    this.lastActivityTick = 0;
+                    throw new ServiceException(1005, "Idle timeout");
+                }
+            }
+        }
+        protected internal override string GetOrSetOption(ConfigLine setting)
+        {
+            if (setting.l("ConnectionTimeout"))
+            {
+                if (setting.p())
+                    return connectionTimeoutSeconds.ToString() ?? "";
+                connectionTimeoutSeconds = setting.W();
+            }
+            else if (setting.l("IdleTimeout"))
+            {
+                if (setting.p())
+                    return localParams.qpm.ToString() ?? "";
+                localParams.qpm = setting.W();
+            }
+            else if (setting.l("KeepAlive"))
+            {
+                if (setting.p())
+                    return keepAlive ? "True" : "False";
+                keepAlive = setting.g();
+            }
+            else if (setting.l("LogCongestionControl"))
+            {
+                if (setting.p())
+                    return logCongestionControl ? "True" : "False";
+                logCongestionControl = setting.g();
+            }
+            else if (setting.l("LogFlowControl"))
+            {
+                if (setting.p())
+                    return this.logFlowControl ? "True" : "False";
+                this.logFlowControl = setting.g();
+            }
+            else if (setting.l("LogRTT"))
+            {
+                if (setting.p())
+                    return logRtt ? "True" : "False";
+                logRtt = setting.g();
+            }
+            else if (setting.l("LogLossDetection"))
+            {
+                if (setting.p())
+                    return logLossDetection ? "True" : "False";
+                logLossDetection = setting.g();
+            }
+            else if (setting.l("LogReceivedPackets"))
+            {
+                if (setting.p())
+                    return logReceivedPackets ? "True" : "False";
+                logReceivedPackets = setting.g();
+            }
+            else if (setting.l("UseBidirectionalStream"))
+            {
+                if (setting.p())
+                    return useBidirectionalStream ? "True" : "False";
+                useBidirectionalStream = setting.g();
+            }
+            else if (setting.l("MaxCloseDelay"))
+            {
+                if (setting.p())
+                    return maxCloseDelaySeconds.ToString() ?? "";
+                maxCloseDelaySeconds = setting.W();
+            }
+            else
+            {
+                // The negotiated TLS values are read from the session info. The cipher
+                // encryption-algorithm query returns the negotiated cipher entry when one is
+                // present.
+                if (setting.p() &&
+                    (!(!setting.l("SSLNegotiatedVersion") && !setting.l("SSLNegotiatedCipher") &&
+                       !setting.l("SSLNegotiatedCipherEncAlg") && !setting.l("SSLNegotiatedCipherSuite") &&
+                       !setting.l("SSLNegotiatedKeySize") && !setting.l("SSLNegotiatedKeyExchange")) ||
+                     setting.l("SSLNegotiatedKeyExchangeSize")))
+                {
+                    System.Collections.Hashtable sessionInfo = null;
+                    if (this.tls != null)
+                        sessionInfo = this.tls.bb();
+                    if (sessionInfo == null)
+                        return "";
+                    if (setting.l("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
+                        return (string)ObjectHelper.n(sessionInfo, "SSLNegotiatedCipher");
+                    if (!sessionInfo.ContainsKey(setting.K()))
+                        return "";
+                    return (string)ObjectHelper.n(sessionInfo, setting.K());
+                }
+
+                return base.GetOrSetOption(setting);
+            }
+
+            return "";
+        }
+        protected internal bool IsServerRole()
+        {
+            return transport == null;
+        }
+        public override void ProcessDatagram(byte[] datagram, string remoteHost, int remotePort)
+        {
+            try
+            {
+                PacketBuffer buffer = new PacketBuffer(datagram);
+                jV(remoteHost);
+                this.jy(remotePort);
+                if (this.IsServerRole())
+                {
+                    // Packets are processed one at a time from a datagram that may hold several.
+                    // Parsing stops at the first failure or queued packet, and the rest of the
+                    // datagram is skipped.
+                    while (buffer.q() > 0)
+                    {
+                        QuicPacket2 packet;
+                        if (!this.handshakeDone)
+                        {
+                            int packetType = QuicPacket2.v(buffer);
+                            // Packets whose keys are not ready yet are saved whole and replayed by
+                            // OnKeyAvailable. The queued copy is the entire datagram, not just the
+                            // remaining bytes.
+                            if (packetType == 224 && !this.tls.bH())
+                            {
+                                queuedHandshakePackets.Add(ByteArrayHelper.b(datagram));
+                                LogDebug("Queueing handshake packet (" + datagram.Length + "bytes) for later decryption");
+                                break;
+                            }
+
+                            if (packetType == 64 && !this.tls.bC())
+                            {
+                                queuedAppPackets.Add(ByteArrayHelper.b(datagram));
+                                LogDebug("Queueing app packet (" + datagram.Length + "bytes) for later decryption");
+                                break;
+                            }
+                        }
+
+                        packet = null;
+                        try
+                        {
+                            packet = QuicPacket2.v(buffer, this.tls);
+                        }
+                        catch (System.Exception parseError)
+                        {
+                            RaiseError(ServiceException.p(parseError), "Failed to parse the received packet: " + ServiceException.C(parseError));
+                            break;
+                        }
+
+                        ProcessPacket(packet);
+                    }
+                }
+            }
+            catch (System.Exception error)
+            {
+                J(error);
+            }
+        }
+        private void PerformAction(int action)
+        {
+            lock (syncLock)
+            {
+                Vt();
+                switch (action)
+                {
+                    case 0:
+                        if (this.IsConnected())
+                            return;
+                        LogInfo("Start to connect to the remote server");
+                        ResetState();
+                        // Connect deadline: ConnectionTimeout first, then the base timeout
+                        // setting, otherwise 60 s.
+                        long deadline = ArrayUtil.p() + 60000;
+                        if (connectionTimeoutSeconds > 0)
+                            deadline = ArrayUtil.p() + connectionTimeoutSeconds * 1000;
+                        else if (((ITimeoutSettings)this).C() > 0)
+                            deadline = ArrayUtil.p() + ((ITimeoutSettings)this).C() * 1000;
+                        state = 1;
+                        // The sender thread is started only when the base lifecycle check reports
+                        // false.
+                        if (!((ConnectionLifecycle)this).a())
+                        {
+                            this.C(true);
+                            this.StartSenderThread();
+                        }
+
+                        SendHandshakeData(null);
+                        // Blocks inside syncLock while the sender thread and receive path drive
+                        // the handshake. Ok() is relied on to yield so other work can progress.
+                        while (!this.IsConnected() && ArrayUtil.p() < deadline)
+                            this.Ok();
+                        if (!this.IsConnected())
+                            throw new ServiceException(201, "Connection timeout");
+                        LogInfo("Connected to the remote server successfully");
+                        break;
+                    case 2:
+                        if (!this.IsConnected())
+                            throw new ServiceException(1006, "Action impossible while not connected.");
+                        QuicStream2 sendStream = streams.Y(this.pendingStreamId);
+                        if (sendStream == null)
+                            throw new ServiceException(202, "invalid stream id");
+                        // Non-blocking writes are used for inline sends or when no timeout is
+                        // configured. Otherwise the write loops until the stream accepts all
+                        // bytes.
+                        if (sendingInline || !(((ITimeoutSettings)this).C() > 0))
+                        {
+                            this.WriteStream(sendStream, pendingData, pendingOffset, pendingLength, pendingFin);
+                        }
+                        else
+                        {
+                            WriteStreamBlocking(sendStream, pendingData, pendingOffset, pendingLength, pendingFin);
+                        }
+
+                        break;
+                    case 4:
+                        LogInfo("Close stream: " + this.pendingStreamId + ", Error: " + this.pendingErrorCode);
+                        QuicStream2 closingStream = streams.Y(this.pendingStreamId);
+                        if (closingStream == null)
+                            throw new ServiceException(202, "invalid stream id");
+                        // When the stream is still open, a reset is sent and the call waits until
+                        // the stream leaves the table. It is then removed here either way.
+                        if (closingStream.Z())
+                        {
+                            closingStream.b(pendingErrorCode);
+                            ScheduleStream(closingStream);
+                            while (streams.Y(closingStream.S()) != null)
+                                this.Ok();
+                        }
+
+                        streams.M(closingStream.S());
+                        break;
+                    case 1:
+                        LogInfo("Start to disconnect from the remote server");
+                        ConnectionCloseFrame closeFrame = new ConnectionCloseFrame(29, 0, "", 0);
+                        this.CloseConnection(true, closeFrame);
+                        LogInfo("Disconnect from the remote server successfully");
+                        break;
+                }
+            }
+        }
+        private void WriteStreamBlocking(QuicStream2 stream, byte[] data, int offset, int length, bool fin)
+        {
+            int written = 0;
+            while (true)
+            {
+                if (written < length && !stream.v())
+                {
+                    try
+                    {
+                        ScheduleStream(stream);
+                        stream.U(data, offset + written, length - written, fin);
+                    }
+                    catch (ServiceException error)
+                    {
+                        // Error 135 means the stream cannot take more now. Wait until it can, then
+                        // retry from the bytes already written; any other error propagates.
+                        if (!(error.g() == 135))
+                        {
+                            throw error;
+                        }
+
+                        while (!stream.g())
+                            this.Ok();
+                    }
+
+                    // stream.r() is taken as the count accepted by the last U call, so written
+                    // advances by partial writes.
+                    written = written + stream.r();
+                }
+                else if (stream.pJ())
+                {
+                    this.Ok();
+                }
+                else
+                {
+                    return;
+                }
+            }
+        }
+        private void WriteStream(QuicStream2 stream, byte[] data, int offset, int length, bool fin)
+        {
+            ScheduleStream(stream);
+            stream.U(data, offset, length, fin);
+        }
+        private void NotifyFailure(string message)
+        {
+        }
+
+        private void CloseConnection(bool local, ConnectionCloseFrame closeFrame)
+        {
+            try
+            {
+                this.StopSenderThread();
+                if (local)
+                {
+                    this.SendPacket((QuicPacket2)BuildSingleFrameAppPacket(closeFrame));
+                    state = 5;
+                }
+                else
+                {
+                    if (!this.IsConnected())
+                    {
+                        return;
+                    }
+
+                    // A close from the peer on a connected connection surfaces as an exception
+                    // carrying the peer's error code. The finally block still tears down and
+                    // reports OnClosed.
+                    throw new ServiceException((int)closeFrame.x, closeFrame.g());
+                }
+
+                // The close delay is three times the RTT estimate, capped at maxCloseDelaySeconds.
+                // Example: an estimate of 2000 ms gives 6000 ms, which a cap of 3 s cuts to 3000
+                // ms. A negative setting removes the cap.
+                long delay = 3 * rtt.g(GetPeerParams() == null ? 0 : GetPeerParams().t);
+                if (maxCloseDelaySeconds >= 0 && delay > maxCloseDelaySeconds * 1000)
+                    delay = maxCloseDelaySeconds * 1000;
+                long deadline = delay + ArrayUtil.p();
+                while (ArrayUtil.p() < deadline)
+                    this.Ok();
+            }
+            finally
+            {
+                // Cleanup steps swallow their own exceptions so state 7 and OnClosed are always
+                // reached.
+                try
+                {
+                    streams.p();
+                }
+                catch (System.Exception)
+                {
+                }
+
+                try
+                {
+                    this.C(false);
+                }
+                catch (System.Exception)
+                {
+                }
+
+                state = 7;
+                this.OnClosed((int)closeFrame.x, ByteArrayHelper.pd(closeFrame.m));
+            }
+        }
+
+        private void ProcessPacket(QuicPacket2 packet)
+        {
+            if (!(VX() < 2))
+            {
+                LogVerbose("<==" + packet.ToString());
+            }
+
+            if (packet is InitialPacket2)
+            {
+                if (packet.U() == 0)
+                {
+                    LogVerbose("Receive Initial packet without any frames, drop it");
+                    return;
+                }
+
+                if (initialKeyDiscarded)
+                {
+                    LogVerbose("Receive Initial packet after the InitialKey has been discarded, drop it");
+                    return;
+                }
+
+                InitialPacket2 initial = (InitialPacket2)packet;
+
+                // The connection id from the peer's Initial is recorded before frame processing.
+                connectionIds.C(initial.g());
+            }
+            else if (packet is RetryPacket2)
+            {
+                // A Retry restarts ack tracking with a fresh tracker, which resets packet
+                // numbering for the new attempt.
+                ackTracker = new AckTracker(this);
+                RetryPacket2 retry = (RetryPacket2)packet;
+                connectionIds.C(retry.g());
+                // Only the first Retry, while state is 1, is honoured; later ones are reported and
+                // dropped.
+                if (!(state == 1))
+                {
+                    RaiseError(1002, "Ignore duplicated RETRY packet.");
+                    return;
+                }
+
+                byte[] retryToken = retry.U();
+                byte[] integrityTag = retry.M();
+                byte[] originalConnectionId = connectionIds.M();
+                byte[] expectedTag = this.tls.U(originalConnectionId, retryToken);
+                // The Retry integrity tag is checked against one computed from the original
+                // connection id and the token. On mismatch the packet is ignored.
+                if (!ByteComparer.o(integrityTag, expectedTag))
+                {
+                    NotifyFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
+                    return;
+                }
+
+                // After a valid Retry, the new destination id is used and the Initial is resent.
+                destinationConnectionId = retry.Y();
+                state = 2;
+                SendHandshakeData(null);
+                return;
+            }
+            else if (packet is HandshakePacket2)
+            {
+                if (handshakeKeyDiscarded)
+                {
+                    LogVerbose("Receive Handshake packet after the HandshakeKey has been discarded, drop it");
+                    return;
+                }
+
+                state = 3;
+            }
+            else if (packet is VersionNegotiationPacket2)
+            {
+                RaiseError(0, "Version negotiate is not supported, drop the connect");
+                throw new ServiceException(1999, "Unsupported QUIC version");
+            }
+
+            ObjectList frames = packet.x();
+            for (int index = 0; index < frames.Count; index++)
+            {
+                QuicFrame frame = (QuicFrame)frames[index];
+                int frameType = frame.v();
+                switch (frameType)
+                {
+                    case 0:
+                        break;
+                    case 1:
+                        break;
+                    case 2:
+                        // An ACK carried in a Handshake-level packet (level 1) marks the handshake
+                        // as acknowledged, which IsReadyForData checks.
+                        if (packet.PV() == 1)
+                        {
+                            handshakeAcked = true;
+                        }
+
+                        ackTracker.g(packet.PV(), (AckFrame)frame, ArrayUtil.p());
+                        break;
+                    case 3:
+                        RaiseError(1999, "Receive unsupported frame: ACK_ECN");
+                        break;
+                    case 4:
+                        ResetStreamFrame resetFrame = (ResetStreamFrame)frame;
+                        QuicStream2 resetStream = streams.Y(resetFrame.U);
+                        if (resetStream == null)
+                        {
+                            RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.U);
+                        }
+                        else
+                        {
+                            resetStream.U(resetFrame);
+                        }
+
+                        break;
+                    case 5:
+                        StopSendingFrame stopFrame = (StopSendingFrame)frame;
+                        ObjectList ackedPackets = ackTracker.b(stopFrame.U);
+                        QuicStream2 stoppedStream = streams.Y(stopFrame.U);
+                        if (stoppedStream == null)
+                        {
+                            RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.U);
+                        }
+                        else
+                        {
+                            OnPacketsAcked(ackedPackets);
+                            stoppedStream.p(stopFrame);
+                            pendingStreamIds.Remove(stoppedStream.S());
+                            for (int k = 0; k < streamsToSend.Count; k++)
+                            {
+                                QuicStream2 queuedStream = (QuicStream2)streamsToSend[k];
+                                if (queuedStream.S() == stoppedStream.S())
+                                {
+                                    streamsToSend.J(k);
+                                    break;
+                                }
+                            }
+                        }
+
+                        break;
+                    case 6:
+                        CryptoFrame cryptoFrame = (CryptoFrame)frame;
+                        if (packet is InitialPacket2 || packet is HandshakePacket2)
+                        {
+                            CryptoReassembler reassembler = (packet is InitialPacket2 ? initialCrypto : handshakeCrypto);
+                            // Crypto reassembly returns -1 for a duplicate and 1 for a gap.
+                            // Otherwise contiguous bytes are handed to TLS.
+                            int result = reassembler.J(cryptoFrame.C, cryptoFrame.qrr);
+                            if (result == -1)
+                            {
+                                LogVerbose("Duplicated Crypto frame: " + cryptoFrame);
+                            }
+                            else if (result == 1)
+                            {
+                                LogVerbose("Out of order Crypto frame: " + cryptoFrame);
+                            }
+                            else
+                            {
+                                byte[] cryptoData = reassembler.I();
+                                this.tls.M(cryptoData);
+                                // The handshake key is reported available once the whole Initial
+                                // crypto stream has been consumed.
+                                if (packet is InitialPacket2 && initialCrypto.x() == cryptoData.Length)
+                                    OnKeyAvailable(1);
+                                // Peer transport parameters are applied after Handshake crypto
+                                // data reaches TLS.
+                                if (packet is HandshakePacket2)
+                                    this.ApplyPeerParams();
+                            }
+                        }
+
+                        if (packet is ZeroRttPacket2)
+                            FireError(1001, "Ignore CRYPTO frame in the 0RTT packet.");
+                        break;
+                    case 7:
+                        if (this.IsServerRole())
+                        {
+                            LogVerbose("Receive NEW_TOKEN frame, ignore it");
+                        }
+                        else
+                        {
+                            FireError(1001, "Ignore NEW_TOKEN frame sent by the client.");
+                        }
+
+                        break;
+                    case 8:
+                    case 9:
+                    case 10:
+                    case 11:
+                    case 12:
+                    case 13:
+                    case 14:
+                    case 15:
+                        StreamFrame streamFrame = (StreamFrame)frame;
+                        QuicStream2 dataStream = streams.Y(streamFrame.qrs);
+                        if (dataStream == null)
+                        {
+                            // STREAM frames for a stream that already existed and was closed end
+                            // processing of this whole packet. The remaining frames and the
+                            // loss-detector update are skipped.
+                            if (streams.b(streamFrame.qrs))
+                            {
+                                LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.qrs + ", ignore it");
+                                return;
+                            }
+
+                            LogVerbose("Open stream: " + streamFrame.qrs);
+                            dataStream = streams.U(streamFrame.qrs);
+                            if (dataStream == null)
+                            {
+                                LogVerbose("Cannot create the stream for '" + streamFrame.qrs + "'");
+                                break;
+                            }
+                        }
+
+                        // OnStreamReceived fires for frames without an offset flag or with offset
+                        // 0, meaning the first data of a stream.
+                        if (!streamFrame.v() || streamFrame.qrt == 0)
+                        {
+                            OnStreamReceived(streamFrame.qrs);
+                        }
+
+                        if (streamFrame.qru.Length != 0)
+                        {
+                            byte[] received = dataStream.C(streamFrame);
+                            if (received != null)
+                            {
+                                this.OnStreamData(streamFrame.qrs, received, 0, received.Length);
+                            }
+
+                            // Received bytes are credited to the stream's flow control after
+                            // delivery.
+                            dataStream.q().NE(streamFrame.qru.Length);
+                        }
+
+                        if (streamFrame.M())
+                        {
+                            // A FIN closes the stream only when its state is 3; the stream is then
+                            // dropped from the table.
+                            if (dataStream.K() == 3)
+                            {
+                                this.OnStreamFinished(streamFrame.qrs);
+                                streams.M(streamFrame.qrs);
+                            }
+                        }
+
+                        break;
+                    case 16:
+                        MaxDataFrame maxDataFrame = (MaxDataFrame)frame;
+                        flowControl.l(maxDataFrame.C);
+                        break;
+                    case 17:
+                        MaxStreamDataFrame maxStreamDataFrame = (MaxStreamDataFrame)frame;
+                        QuicStream2 limitedStream = streams.Y(maxStreamDataFrame.g);
+                        if (limitedStream == null)
+                        {
+                            RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.g);
+                        }
+                        else
+                        {
+                            limitedStream.q().l(maxStreamDataFrame.m);
+                        }
+
+                        break;
+                    case 18:
+                        MaxStreamsFrame maxBidiStreamsFrame = (MaxStreamsFrame)frame;
+                        // MAX_STREAMS can only raise a limit; a value that is not larger is
+                        // ignored.
+                        if (maxBidiStreamsFrame.j > streams.x())
+                        {
+                            streams.S(maxBidiStreamsFrame.j);
+                        }
+                        else
+                        {
+                            LogVerbose("Received a MAX_STREAMS frame that does not increase the stream limit, ignore it");
+                        }
+
+                        break;
+                    case 19:
+                        MaxStreamsFrame maxUniStreamsFrame = (MaxStreamsFrame)frame;
+                        if (maxUniStreamsFrame.j > streams.W())
+                        {
+                            streams.g(maxUniStreamsFrame.j);
+                        }
+                        else
+                        {
+                            LogVerbose("Received a MAX_STREAMS frame that does not increase the stream limit, ignore it");
+                        }
+
+                        break;
+                    case 20:
+                        if (flowControl.D())
+                        {
+                            QueueFlowControlUpdate(false, -1);
+                        }
+                        else
+                        {
+                            LogVerbose("Received a DATA_BLOCKED frame, but the receive window is large enough, ignore it");
+                        }
+
+                        break;
+                    case 21:
+                        StreamDataBlockedFrame blockedFrame = (StreamDataBlockedFrame)frame;
+                        QuicStream2 blockedStream = streams.Y(blockedFrame.x);
+                        if (blockedStream == null)
+                        {
+                            RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.x);
+                        }
+                        else if (blockedStream.q().C())
+                        {
+                            QueueFlowControlUpdate(true, blockedFrame.x);
+                        }
+                        else
+                        {
+                            LogVerbose("Received a STREAM_DATA_BLOCKED frame for stream: " + blockedFrame.x + ", but the receive window is large enough, ignore it");
+                        }
+
+                        break;
+                    case 22:
+                        FireError(1999, "Received STREAMS_BLOCKED frame");
+                        break;
+                    case 23:
+                        FireError(1999, "Received STREAMS_BLOCKED frame");
+                        break;
+                    case 24:
+                        NewConnectionIdFrame newIdFrame = (NewConnectionIdFrame)frame;
+                        connectionIds.K(newIdFrame.W, newIdFrame.K);
+                        break;
+                    case 25:
+                        RaiseError(1999, "Receive unsupported frame: RETIRE_CONN_ID");
+                        break;
+                    case 26:
+                        RaiseError(1999, "Receive unsupported frame: PATH_CHALLENGE");
+                        break;
+                    case 27:
+                        RaiseError(1999, "Receive unsupported frame: PATH_RESPONSE");
+                        break;
+                    case 28:
+                    case 29:
+                        ConnectionCloseFrame closeFrame = (ConnectionCloseFrame)frame;
+                        this.CloseConnection(false, closeFrame);
+                        break;
+                    case 30:
+                        // HANDSHAKE_DONE completes the handshake and moves to connected. Here the
+                        // role check is true only when no shared transport was given.
+                        if (this.IsServerRole())
+                        {
+                            this.CompleteHandshake();
+                            state = 4;
+                            this.OnConnected(0, "OK");
+                        }
+                        else
+                        {
+                            FireError(1001, "Ignore HANDSHAKE_DONE frame sent by the client.");
+                        }
+
+                        break;
+                }
+            }
+
+            lossDetector.C(packet);
+            // Receiving a packet refreshes the idle timer and re-arms send tracking. This applies
+            // only when an idle timeout was negotiated.
+            if (idleTimeoutMs > 0)
+            {
+                this.lastActivityTick = ArrayUtil.p();
+                lastSendTick = this.lastActivityTick;
+            }
+        }
+        public void RaiseError(int code, string message)
+        {
+            FireError(code, message);
+            LogInfo("ERROR: " + message);
+        }
+        public void LogDebug(string message)
+        {
+            if (!(VX() < 3))
+            {
+                this.WriteLog(3, message, "DEBUG");
+            }
+        }
+        public void LogVerbose(string message)
+        {
+            if (!(VX() < 2))
+            {
+                this.WriteLog(2, message, "VERB");
+            }
+        }
+        public void LogInfo(string message)
+        {
+            if (!(VX() < 1))
+            {
+                this.WriteLog(1, message, "INFO");
+            }
+        }
+        public bool IsCongestionLogEnabled()
+        {
+            return logLevel >= 3 && logCongestionControl;
+        }
+        public bool IsFlowLogEnabled()
+        {
+            return logLevel >= 3 && logFlowControl;
+        }
+        public bool IsRttLogEnabled()
+        {
+            return logLevel >= 3 && logRtt;
+        }
+        public bool IsLossLogEnabled()
+        {
+            return logLevel >= 3 && logLossDetection;
+        }
+        public bool IsReceivedLogEnabled()
+        {
+            return logLevel >= 3 && logReceivedPackets;
+        }
+        private void StartSenderThread()
+        {
+            senderThread = new System.Threading.Thread(SenderLoop);
+            senderThread.IsBackground = senderIsBackground;
+            senderThread.Name = "QUIC-Sender-Thread";
+            senderThread.Start();
+        }
+        private void StopSenderThread()
+        {
+            // state must be set to 0 before taking the lock so the sender loop sees it and exits.
+            // The wait loop then blocks until the thread clears senderThread.
+            state = 0;
+            lock (syncLock)
+            {
+                while (senderThread != null)
+                    this.Ok();
+            }
+        }
+
+        private void SenderLoop()
+        {
+            // Runs until StopSenderThread sets state to 0. Clearing senderThread at exit is what
+            // StopSenderThread waits for.
+            while (state != 0)
+            {
+                lock (syncLock)
+                {
+                    this.QueueBlockedFrames();
+                    this.QueueAcks();
+                    CheckAckTimer();
+                    bool sent = false;
+                    // pendingSendLevel 1..3 is set by RequestSend for a PTO at Initial, Handshake
+                    // or App level. Those cases force a send or a probe; level 0 is a normal pass.
+                    switch (pendingSendLevel)
+                    {
+                        case 0:
+                            sent = this.SendForLevel(0, false);
+                            // Sending is short-circuited: at most one packet goes out per pass,
+                            // tried in Initial, Handshake, App order.
+                            sent = sent || this.SendForLevel(1, false);
+                            if (handshakeDone)
+                            {
+                                sent = sent || this.SendForLevel(2, false);
+                            }
+                            else
+                            {
+                                sent = sent || this.SendPendingAck();
+                            }
+
+                            break;
+                        case 1:
+                            sent = this.SendForLevel(0, true);
+                            break;
+                        case 2:
+                            sent = this.SendForLevel(1, true);
+                            break;
+                        case 3:
+                            sent = this.SendForLevel(2, true);
+                            break;
+                    }
+
+                    // The PTO request is consumed on every pass, whether or not anything was sent.
+                    pendingSendLevel = 0;
+                    // Keep-alive sends a forced app packet once the idle deadline is less than 1
+                    // second away. Example: idle 30000 ms, last activity at t, now t+29500 →
+                    // remaining 500 → probe sent.
+                    if (!sent && idleTimeoutMs > 0 && this.lastActivityTick > 0 && keepAlive)
+                    {
+                        long remaining = idleTimeoutMs + this.lastActivityTick - ArrayUtil.p();
+                        if (remaining > 0 && remaining < 1000)
+                        {
+                            sent = this.SendForLevel(2, true);
+                        }
+                    }
+
+                    if (!sent)
+                    {
+                        int waitTime = this.GetSenderWaitTime();
+                        if (waitTime > 0)
+                            ObjectHelper.H(syncLock, waitTime);
+                    }
+                }
+            }
+
+            LogDebug("Sender thread exited.");
+            senderThread = null;
+        }
+        private int GetSenderWaitTime()
+        {
+            if (!handshakeDone)
+            {
+                return 0;
+            }
+            long timer = lossDetector.g();
+            if (timer == 0)
+            {
+                return 20;
+            }
+
+            // Waits until the loss-detection timer, capped at 20 ms; with no timer armed it waits
+            // 20 ms. Before the handshake is done it returns 0, so the loop spins without waiting.
+            return System.Math.Min(20, (int)(ArrayUtil.p() - timer));
+        }
+        private bool SendForLevel(int level, bool force)
+        {
+            bool sent = false;
+            if (level == 0 || level == 1)
+            {
+                sent = SendHandshakeLevelPacket(level, force);
+            }
+            else if (level == 2)
+            {
+                sent = SendAppPacket();
+            }
+
+            if (sent)
+                return true;
+            if (!force)
+                return false;
+            SendProbe(level);
+            return true;
+        }
+        private bool SendPendingAck()
+        {
+            AckFrame ack = null;
+            QuicPacket2 packet;
+            for (int index = pendingFrames.Count - 1; !(index < 0); index--)
+            {
+                QuicFrame frame = (QuicFrame)pendingFrames[index];
+                if (frame is AckFrame)
+                {
+                    ack = (AckFrame)frame;
+                    pendingFrames.J(index);
+                    break;
+                }
+            }
+
+            if (ack == null)
+                return false;
+            packet = BuildSingleFrameAppPacket(ack);
+            SendPacket(packet);
+            return true;
+        }
+        private bool SendHandshakeLevelPacket(int level, bool force)
+        {
+            int index = FindPacketIndex(pendingPackets, level);
+            QuicPacket2 packet;
+            if (index < 0)
+            {
+                if (!force)
+                    return false;
+                // On a forced send with nothing queued, the oldest unacked packet at this level is
+                // rebuilt with its first ACK from the end removed and a new packet number. Only
+                // when no such packet exists does SendForLevel fall back to a probe.
+                SentPacket unacked = ackTracker.Y(level);
+                if (unacked == null)
+                    return false;
+                index = pendingPackets.Count;
+                ObjectList frames = unacked.p().x();
+                QuicPacket2 resent;
+                for (int k = frames.Count - 1; !(k < 0); k--)
+                {
+                    if (frames[k] is AckFrame)
+                    {
+                        frames.J(k);
+                        break;
+                    }
+                }
+
+                if (level != 0)
+                    resent = BuildHandshakePacket(frames);
+                else
+                    resent = this.BuildInitialPacket(frames);
+                if (IsLossLogEnabled())
+                {
+                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.p());
+                }
+
+                pendingPackets.Add(resent);
+            }
+
+            packet = (QuicPacket2)pendingPackets[index];
+            pendingPackets.J(index);
+            SendPacket(packet);
+            return true;
+        }
+        private bool SendAppPacket()
+        {
+            OneRttPacket2 packet = BuildNextAppPacket();
+            if (packet == null)
+                return false;
+            SendPacket((QuicPacket2)packet);
+            return true;
+        }
+        private OneRttPacket2 BuildNextAppPacket()
+        {
+            // 1200 bytes is the packet budget; the congestion window only lowers it. With a window
+            // of 800, maxSize becomes 800. A window of zero or less switches to ack-only mode,
+            // which sends at most one ACK frame.
+            int maxSize = 1200;
+            int size = 0;
+            ObjectList frames = new ObjectList();
+            bool ackOnly = false;
+            long window = congestion.C();
+            if (window <= 0)
+            {
+                ackOnly = true;
+            }
+            else if (window < maxSize)
+            {
+                maxSize = (int)window;
+            }
+
+            // Frames are taken from the end of the list backwards, so the newest queued frame goes
+            // first. Removing by index while walking down keeps the remaining indices valid.
+            for (int index = pendingFrames.Count - 1; !(index < 0); index--)
+            {
+                QuicFrame frame = (QuicFrame)pendingFrames[index];
+                if (ackOnly && !(frame is AckFrame))
+                {
+                    continue;
+                }
+
+                int frameSize = frame.e();
+                if (size + frameSize > maxSize)
+                {
+                    break;
+                }
+
+                frames.Add(frame);
+                size = size + frameSize;
+                pendingFrames.J(index);
+                if (ackOnly)
+                {
+                    break;
+                }
+            }
+
+            if (flowControl.PG() > 0 && !ackOnly && streamsToSend.Count > 0)
+            {
+                while (streamsToSend.Count > 0)
+                {
+                    // Stops adding stream data once fewer than 128 bytes of budget remain.
+                    // Example: with size 1100 and maxSize 1200, 128 + 1100 > 1200, so the loop
+                    // ends.
+                    if (128 + size > maxSize)
+                    {
+                        break;
+                    }
+
+                    int streamIndex = 0;
+                    QuicStream2 stream = (QuicStream2)streamsToSend[streamIndex];
+                    if (stream.q().PG() == 0)
+                    {
+                        // Skips streams whose own flow-control credit is zero and takes the first
+                        // stream that can still send. If every queued stream is blocked, nothing
+                        // is taken from the stream list this round.
+                        while (stream.q().PG() == 0)
+                        {
+                            streamIndex++;
+                            if (!(streamIndex < streamsToSend.Count))
+                            {
+                                break;
+                            }
+
+                            stream = (QuicStream2)streamsToSend[streamIndex];
+                        }
+
+                        if (!(streamIndex < streamsToSend.Count))
+                        {
+                            break;
+                        }
+                    }
+
+                    // The stream is removed before its frame is built. It is added back at the
+                    // tail only if it still has data or close frames left, which rotates streams
+                    // round-robin.
+                    streamsToSend.J(streamIndex);
+                    int available = maxSize - size;
+                    StreamFrame streamFrame = stream.x(available);
+                    if (streamFrame != null)
+                    {
+                        frames.Add(streamFrame);
+                        size = size + ((QuicFrame)streamFrame).e();
+                    }
+                    else if (stream.v())
+                    {
+                        ObjectList closeFrames = stream.C();
+                        for (int k = 0; k < closeFrames.Count; k++)
+                        {
+                            QuicFrame closeFrame = (QuicFrame)closeFrames[k];
+                            frames.Add(closeFrame);
+                            size = size + closeFrame.e();
+                        }
+
+                        this.OnStreamFinished(stream.S());
+                        streams.M(stream.S());
+                    }
+
+                    // A stream stays scheduled while it is not finished and still has data, or
+                    // when it finished but just produced a frame. Otherwise its id is dropped from
+                    // pendingStreamIds so ScheduleStream can queue it again later.
+                    if (!(stream.v() || !stream.J()) || (stream.v() && streamFrame != null))
+                    {
+                        streamsToSend.Add(stream);
+                    }
+                    else
+                    {
+                        pendingStreamIds.Remove(stream.S());
+                    }
+                }
+            }
+
+            if (frames.Count == 0)
+                return null;
+            return BuildAppPacket(frames);
+        }
+        private void SendProbe(int level)
+        {
+            ObjectList frames = new ObjectList();
+            frames.Add(new PingFrame2());
+            QuicPacket2 packet = null;
+            switch (level)
+            {
+                case 0:
+                    // An Initial probe is a PING plus 1199 bytes of padding, which makes it a full
+                    // 1200-byte datagram. Handshake and app probes only need 3 bytes of padding.
+                    frames.Add(new PaddingFrame(1199));
+                    packet = this.BuildInitialPacket(frames);
+                    break;
+                case 1:
+                    frames.Add(new PaddingFrame(3));
+                    packet = BuildHandshakePacket(frames);
+                    break;
+                case 2:
+                    frames.Add(new PaddingFrame(3));
+                    packet = BuildAppPacket(frames);
+                    break;
+            }
+
+            SendPacket(packet);
+        }
+        private void QueueBlockedFrames()
+        {
+            if (flowControl.a())
+            {
+                EnqueueFrame(new DataBlockedFrame(flowControl.K()));
+            }
+
+            for (int index = 0; index < streamsToSend.Count; index++)
+            {
+                QuicStream2 stream = (QuicStream2)streamsToSend[index];
+                if (stream.q().a())
+                {
+                    EnqueueFrame(new StreamDataBlockedFrame(stream.S(), stream.q().K()));
+                }
+            }
+        }
+        private void QueueAcks()
+        {
+            AckFrame appAck;
+            if (!this.handshakeDone)
+            {
+                AckFrame initialAck = lossDetector.C(0, true);
+                if (initialAck != null)
+                {
+                    pendingPackets.Add(BuildPaddedInitialPacket(initialAck));
+                }
+
+                AckFrame handshakeAck = lossDetector.C(1, true);
+                if (handshakeAck != null)
+                {
+                    pendingPackets.Add(this.BuildSingleFrameHandshakePacket(handshakeAck));
+                }
+            }
+
+            appAck = lossDetector.C(2, true);
+            if (appAck != null)
+                EnqueueFrame(appAck);
+        }
+        private void CheckAckTimer()
+        {
+            long deadline = ackTracker.N;
+            if (deadline > 0 && ArrayUtil.p() > deadline)
+            {
+                ackTracker.I();
+            }
+        }
+        public void SendHandshakeData(byte[] data)
+        {
+            QuicPacket2 packet = null;
+            switch (state)
+            {
+                case 1:
+                case 2:
+                    ObjectList initialFrames = new ObjectList();
+                    localParams.qpn = connectionIds.x();
+                    LogVerbose("Transport Parameter: " + localParams);
+                    byte[] clientHello = this.tls.a(localParams);
+                    CryptoFrame helloFrame = new CryptoFrame(0, clientHello);
+                    initialFrames.Add(helloFrame);
+                    AckFrame initialAck = lossDetector.C(0, true);
+                    if (initialAck != null)
+                    {
+                        initialFrames.Add(initialAck);
+                    }
+
+                    // Pads the client Initial to 1200 bytes: hello + ack + padding = 1200. A hello
+                    // over 1200 bytes (minus any ack) would give a negative padding length.
+                    initialFrames.Add(new PaddingFrame(1200 - clientHello.Length - (initialAck == null ? 0 : initialAck.e())));
+                    InitialPacket2 initialPacket = this.BuildInitialPacket(initialFrames);
+                    // The encoded Initial packet is passed back into the TLS session before it is
+                    // queued, so this ordering must stay ahead of sending.
+                    this.tls.e(initialPacket.v());
+                    pendingPackets.Add(initialPacket);
+                    return;
+                case 3:
+                    ObjectList handshakeFrames = new ObjectList();
+                    CryptoFrame cryptoFrame = new CryptoFrame(0, data);
+                    handshakeFrames.Add(cryptoFrame);
+                    AckFrame handshakeAck = lossDetector.C(1, true);
+                    if (handshakeAck != null)
+                    {
+                        handshakeFrames.Add(handshakeAck);
+                    }
+
+                    // Pads the Handshake packet to 1200 bytes in the same way; data must not be
+                    // null here.
+                    handshakeFrames.Add(new PaddingFrame(1200 - data.Length - (handshakeAck == null ? 0 : handshakeAck.e())));
+                    HandshakePacket2 handshakePacket = BuildHandshakePacket(handshakeFrames);
+                    pendingPackets.Add(handshakePacket);
+                    if (this.IsServerRole())
+                        DiscardKeys(0);
+                    return;
+                case 4:
+                    OneRttPacket2 appPacket = new OneRttPacket2();
+                    appPacket.v(connectionIds.I());
+                    appPacket.C(ackTracker.f++);
+                    appPacket.v(connectionIds.I());
+                    packet = appPacket;
+                    break;
+                default:
+                    return;
+            }
+
+            SendPacket(packet);
+        }
+        private void SendPacket(QuicPacket2 packet)
+        {
+            try
+            {
+                sendBuffer.VQ();
+                packet.yR(sendBuffer, this.tls);
+                ackTracker.U(packet);
+                if (!(VX() < 2))
+                {
+                    LogVerbose("==>" + packet.ToString());
+                }
+
+                if (transport != null)
+                {
+                    byte[] bytes = sendBuffer.K();
+                    transport.U(bytes, this.jC(), jQ());
+                }
+                else
+                {
+                    // Without a shared transport the packet is written directly. Error 135 pauses
+                    // sending until ResumeSending sets the flag, then the write is retried.
+                    while (true)
+                    {
+                        try
+                        {
+                            while (!sendEnabled)
+                            {
+                                this.Ok();
+                            }
+
+                            J(sendBuffer.H(), 0, sendBuffer.S());
+                            break;
+                        }
+                        catch (ServiceException error)
+                        {
+                            if (error.g() == 135)
+                            {
+                                sendEnabled = false;
+                            }
+                            else
+                            {
+                                throw error;
+                            }
+                        }
+                    }
+                }
+
+                // The first ack-eliciting send after a receive also refreshes the activity time.
+                // lastSendTick is then cleared so later sends do not.
+                if (lastSendTick > 0 && packet.l())
+                {
+                    this.lastActivityTick = ArrayUtil.p();
+                    lastSendTick = 0;
+                }
+            }
+            catch (System.Exception)
+            {
+                // Any send failure, including an encode failure, is reported rather than thrown.
+                FireError(508, "Failed to send packet.");
+            }
+        }
+        private int FindPacketIndex(ObjectList packets, int level)
+        {
+            if (packets == null || packets.Count == 0)
+                return -1;
+            int index = 0;
+            while (index < packets.Count)
+            {
+                QuicPacket2 packet = (QuicPacket2)packets[index];
+                if (level == 0)
+                {
+                    if (packet is InitialPacket2)
+                    {
+                        break;
+                    }
+                }
+                else if (level == 1)
+                {
+                    if (packet is HandshakePacket2)
+                    {
+                        break;
+                    }
+                }
+                else if (level == 2)
+                {
+                    if (packet is OneRttPacket2)
+                    {
+                        break;
+                    }
+                }
+                else
+                {
+                    break;
+                }
+
+                index++;
+            }
+
+            return index >= packets.Count ? -1 : index;
+        }
+        private InitialPacket2 BuildPaddedInitialPacket(QuicFrame frame)
+        {
+            ObjectList frames = new ObjectList();
+            frames.Add(frame);
+            frames.Add(new PaddingFrame(1200 - frame.e()));
+            return this.BuildInitialPacket(frames);
+        }
+        private InitialPacket2 BuildInitialPacket(ObjectList frames)
+        {
+            InitialPacket2 packet = new InitialPacket2();
+            packet.J(initialPacketNumber);
+            packet.C(connectionIds.x());
+            packet.q(connectionIds.I());
+            packet.C(ackTracker.qqd++);
+            packet.n(destinationConnectionId);
+            for (int index = 0; index < frames.Count; index++)
+            {
+                QuicFrame frame = (QuicFrame)frames[index];
+                packet.l(frame);
+            }
+
+            return packet;
+        }
+        private HandshakePacket2 BuildSingleFrameHandshakePacket(QuicFrame frame)
+        {
+            ObjectList frames = new ObjectList();
+            frames.Add(frame);
+            return BuildHandshakePacket(frames);
+        }
+        private HandshakePacket2 BuildHandshakePacket(ObjectList frames)
+        {
+            HandshakePacket2 packet = new HandshakePacket2();
+            packet.J(initialPacketNumber);
+            packet.C(connectionIds.x());
+            packet.q(connectionIds.I());
+            packet.C(ackTracker.p++);
+            packet.C(connectionIds.x());
+            packet.q(connectionIds.I());
+            for (int index = 0; index < frames.Count; index++)
+            {
+                QuicFrame frame = (QuicFrame)frames[index];
+                packet.l(frame);
+            }
+
+            return packet;
+        }
+        private OneRttPacket2 BuildSingleFrameAppPacket(QuicFrame frame)
+        {
+            ObjectList frames = new ObjectList();
+            frames.Add(frame);
+            return BuildAppPacket(frames);
+        }
+        private OneRttPacket2 BuildAppPacket(ObjectList frames)
+        {
+            AckFrame ack = lossDetector.C(2, true);
+            if (ack != null)
+            {
+                frames.Add(ack);
+            }
+
+            OneRttPacket2 packet = new OneRttPacket2();
+            packet.v(connectionIds.I());
+            packet.C(ackTracker.f++);
+            packet.v(connectionIds.I());
+            for (int index = 0; index < frames.Count; index++)
+            {
+                packet.l((QuicFrame)frames[index]);
+            }
+
+            return packet;
+        }
+        public bool IsReadyForData()
+        {
+            if (this.IsServerRole())
+            {
+                return this.handshakeDone || handshakeAcked;
+            }
+
+            return true;
+        }
+        public bool IsHandshakeDone()
+        {
+            return this.handshakeDone;
+        }
+        public bool IsSendingEnabled()
+        {
+            return sendEnabled;
+        }
+        public TlsSession2 GetTlsSession()
+        {
+            return this.tls;
+        }
+        public RttEstimator2 GetRttEstimator()
+        {
+            return rtt;
+        }
+        public FlowController GetFlowController()
+        {
+            return flowControl;
+        }
+        public TransportParameters2 GetPeerParams()
+        {
+            return peerParams;
+        }
+        public long GetSendableBytes()
+        {
+            if (!IsSendingEnabled())
+                return 0;
+            // Sendable bytes are the lesser of the congestion window and the connection flow
+            // credit, or 0 while sending is paused.
+            return System.Math.Min(congestion.C(), flowControl.PG());
+        }
+        public void OnPacketSent(SentPacket sentPacket)
+        {
+            congestion.g(sentPacket.qpv);
+        }
+        public void OnPacketsAcked(ObjectList ackedPackets)
+        {
+            congestion.v(ackedPackets);
+            for (int index = 0; index < ackedPackets.Count; index++)
+            {
+                SentPacket sentPacket = (SentPacket)ackedPackets[index];
+                QuicPacket2 packet = sentPacket.p();
+                if (packet is OneRttPacket2)
+                {
+                    ObjectList frames = packet.x();
+                    for (int k = 0; k < frames.Count; k++)
+                    {
+                        QuicFrame frame = (QuicFrame)frames[k];
+                        if (frame is StreamFrame)
+                        {
+                            StreamFrame streamFrame = (StreamFrame)frame;
+                            QuicStream2 stream = streams.Y(streamFrame.qrs);
+                            if (stream != null)
+                            {
+                                stream.W(streamFrame);
+                            }
+                            else
+                            {
+                                LogVerbose("Discard Ack Frames: " + streamFrame);
+                            }
+                        }
+                        else if (frame is AckFrame)
+                        {
+                            lossDetector.p(packet.PV(), (AckFrame)frame);
+                        }
+                    }
+                }
+            }
+        }
+        public void OnPacketsLost(ObjectList lostPackets)
+        {
+            congestion.W(lostPackets);
+            for (int index = 0; index < lostPackets.Count; index++)
+            {
+                SentPacket sentPacket = (SentPacket)lostPackets[index];
+                QuicPacket2 packet = sentPacket.p();
+                long oldPacketNumber = packet.p();
+                if (packet is InitialPacket2)
+                {
+                    // Lost Initial and Handshake packets are requeued whole under a fresh packet
+                    // number from their own space. Lost app packets are split up: stream data is
+                    // rescheduled and every other frame is queued again.
+                    packet.C(ackTracker.qqd++);
+                    pendingPackets.Add(packet);
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.p() + ")");
+                }
+                else if (packet is HandshakePacket2)
+                {
+                    packet.C(ackTracker.p++);
+                    pendingPackets.Add(packet);
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.p() + ")");
+                }
+                else if (packet is OneRttPacket2)
+                {
+                    ObjectList frames = packet.x();
+                    for (int k = 0; k < frames.Count; k++)
+                    {
+                        QuicFrame frame = (QuicFrame)frames[k];
+                        if (frame is StreamFrame)
+                        {
+                            StreamFrame streamFrame = (StreamFrame)frame;
+                            QuicStream2 stream = streams.Y(streamFrame.qrs);
+                            // The stream is assumed to still exist; a lost frame for a removed
+                            // stream would make stream null here.
+                            stream.l(streamFrame);
+                            ScheduleStream(stream);
+                        }
+                        else
+                        {
+                            pendingFrames.Add(frame);
+                        }
+                    }
+                }
+                else
+                {
+                    RaiseError(-1, "Unhandled loss packet for: " + packet.C());
+                }
+            }
+        }
+        public void RequestSend(int level, bool ptoTimeout)
+        {
+            lock (syncLock)
+            {
+                // An App-level send is only accepted as a PTO; other requests are reported and
+                // ignored.
+                if (!ptoTimeout && level == 2)
+                {
+                    RaiseError(-1, "Error: Required to sending APP ack eliciting packet when it's not PTO timeout");
+                    return;
+                }
+
+                switch (level)
+                {
+                    case 0:
+                        pendingSendLevel = 1;
+                        break;
+                    case 1:
+                        pendingSendLevel = 2;
+                        break;
+                    case 2:
+                        pendingSendLevel = 3;
+                        break;
+                }
+            }
+        }
+        public void OnIdle()
+        {
+        }
+        public void DiscardKeys(int level)
+        {
+            ObjectList discarded = ackTracker.M(level);
+            congestion.q(discarded);
+            // Dropping keys also drops queued packets of that level, walking backwards so removal
+            // keeps indices valid.
+            for (int index = pendingPackets.Count - 1; !(index < 0); index--)
+            {
+                QuicPacket2 packet = (QuicPacket2)pendingPackets[index];
+                if (packet.PV() == level)
+                    pendingPackets.J(index);
+            }
+
+            if (level == 0)
+            {
+                initialKeyDiscarded = true;
+                LogVerbose("Discard Initial Key");
+            }
+            else if (level == 1)
+            {
+                handshakeKeyDiscarded = true;
+                LogVerbose("Discard Handshake Key");
+            }
+        }
+        public bool CanResumeSession()
+        {
+            return false;
+        }
+        public void QueueFlowControlUpdate(bool forStream, long streamId)
+        {
+            if (!forStream)
+            {
+                EnqueueFrame(new MaxDataFrame(flowControl.Pd()));
+            }
+            else
+            {
+                QuicStream2 stream = streams.Y(streamId);
+                EnqueueFrame(new MaxStreamDataFrame(streamId, stream.q().Pd()));
+            }
+        }
+        public void ApplyPeerParams()
+        {
+            peerParams = this.tls.bn();
+            LogVerbose("Transport Parameter (Peer): " + peerParams);
+            flowControl.l(peerParams.L);
+            // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
+            // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
+            // 10000 → 10000.
+            if (peerParams.qpm != 0 || localParams.qpm != 0)
+            {
+                idleTimeoutMs = (peerParams.qpm < localParams.qpm ? peerParams.qpm : localParams.qpm);
+            }
+            else
+            {
+                idleTimeoutMs = 0;
+            }
+
+            // Local limits bound incoming streams and peer limits bound the streams we open.
+            streams.I(localParams.Y);
+            streams.x(localParams.b);
+            streams.S(peerParams.Y);
+            streams.g(peerParams.b);
+        }
+        public void OnHandshakeConfirmed()
+        {
+            OnKeyAvailable(2);
+            if (!this.IsServerRole())
+            {
+                this.CompleteHandshake();
+            }
+        }
+        public void CompleteHandshake()
+        {
+            handshakeDone = true;
+            initialCrypto.M();
+            handshakeCrypto.M();
+            DiscardKeys(1);
+        }
+        public void EnqueueFrame(QuicFrame frame)
+        {
+            pendingFrames.Add(frame);
+        }
+        public void OnKeyAvailable(int level)
+        {
+            if (level == 1)
+            {
+                LogDebug("Handshake key is available");
+                if (queuedHandshakePackets.Count > 0)
+                {
+                    LogDebug("Pending Handshake packets count: " + queuedHandshakePackets.Count + ", try to decrypt them");
+                    for (int index = 0; index < queuedHandshakePackets.Count; index++)
+                    {
+                        try
+                        {
+                            // Replays queued datagrams with the stored remote host and port. A
+                            // failing packet is reported, and the remaining ones are still tried.
+                            ProcessDatagram((byte[])queuedHandshakePackets[index], ja(), jB());
+                            ((StringUtil)this).S();
+                        }
+                        catch (System.Exception error)
+                        {
+                            RaiseError(ServiceException.p(error), "Failed to parse the queued handshake packet: " + ServiceException.C(error));
+                        }
+                    }
+
+                    queuedHandshakePackets.Clear();
+                }
+            }
+            else if (level == 2)
+            {
+                LogDebug("App key is available");
+                if (queuedAppPackets.Count > 0)
+                {
+                    LogDebug("Pending App packets count: " + queuedAppPackets.Count + ", try to decrypt them");
+                    for (int index = 0; index < queuedAppPackets.Count; index++)
+                    {
+                        try
+                        {
+                            ProcessDatagram((byte[])queuedAppPackets[index], ja(), jB());
+                            ((StringUtil)this).S();
+                        }
+                        catch (System.Exception error)
+                        {
+                            RaiseError(ServiceException.p(error), "Failed to parse the queued App packet: " + ServiceException.C(error));
+                        }
+                    }
+
+                    queuedAppPackets.Clear();
+                }
+            }
+        }
+        private void ScheduleStream(QuicStream2 stream)
+        {
+            // pendingStreamIds guards streamsToSend against scheduling the same stream twice.
+            if (ObjectHelper.n(pendingStreamIds, stream.S()) == null)
+            {
+                ObjectHelper.U(pendingStreamIds, stream.S(), stream.S());
+                streamsToSend.Add(stream);
+            }
+        }
+        /// <summary>
+        /// Rebuilds all per-connection state but keeps the TLS session object, which is reset
+        /// instead of recreated.
+        /// </summary>
+        private void ResetState()
+        {
+            if (tls == null)
+            {
+                tls = new TlsSession2(this);
+            }
+            else
+            {
+                tls.bD();
+            }
+
+            peerParams = null;
+            connectionIds = new ConnectionIdSet();
+            streams = new StreamTable(this);
+            ackTracker = new AckTracker(this);
+            lossDetector = new LossDetector2(this);
+            rtt = new RttEstimator2();
+            congestion = new CongestionController(this);
+            flowControl = new FlowController(this, defaultStreamWindow, maxConnectionWindow);
+            pendingSendLevel = 0;
+            handshakeDone = false;
+            handshakeAcked = false;
+            pendingStreamIds = new System.Collections.Hashtable();
+            streamsToSend = new ObjectList();
+            pendingFrames = new ObjectList();
+            pendingPackets = new ObjectList();
+            initialKeyDiscarded = false;
+            handshakeKeyDiscarded = false;
+            idleTimeoutMs = -1;
+            lastSendTick = -1;
+            lastActivityTick = -1;
+            destinationConnectionId = StringUtil.pkc;
+            initialCrypto.M();
+            handshakeCrypto.M();
+            queuedHandshakePackets.Clear();
+            queuedAppPackets.Clear();
+        }
+        public virtual void OnConnected(int code, string description)
+        {
+        }
+        public virtual void OnLog(string message, int level, string type)
+        {
+        }
+        public virtual void OnClosed(int code, string description)
+        {
+        }
+        public override void FireError(int code, string description)
+        {
+        }
+        public override void ResumeSending()
+        {
+            sendEnabled = true;
+        }
+        public virtual void WriteLog(int level, string message, string type)
+        {
+        }
+        public virtual void OnStreamCreated(long streamId)
+        {
+        }
+        public virtual void OnStreamReceived(long streamId)
+        {
+        }
+        public virtual void OnStreamData(long streamId, byte[] data, int offset, int length)
+        {
+        }
+        public virtual void OnStreamFinished(long streamId)
+        {
+        }
+        public virtual void OnDebugMessage(string message)
+        {
+        }
+        public virtual void OnRequestHeader(byte[] data, string name, string value, string extra, bool[] flags)
+        {
+        }
+        public virtual void OnHeadersReceived(string id, byte[] data, string name, string value, string extra, bool[] flags)
+        {
+        }
+        public virtual void OnSettingChanged(string name, string value)
+        {
+        }
+        public virtual void OnPromiseReceived(string id, string method, string path, int[] lengths, string[] names, string[] values, string[] extras)
+        {
+        }
+    }
+}

@@ -1,0 +1,809 @@
+using System;
+using System.Diagnostics;
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+  internal partial class StorageClient : ClientBase, IFileResource, ICertificateHolder, ICloudClient {
+
+    private Task EnsureAuthorizedAsync2() =>
+      base.ExecuteBaseAsync();
+
+    /// <summary>
+    /// This and the other starters below all follow the same pattern. State -1 means running or not
+    /// started, and Start runs MoveNext on the calling thread until the first await that has not
+    /// finished. An exception thrown before then is stored in the returned task rather than thrown
+    /// to the caller.
+    /// </summary>
+    private Task<long> ReadSizeAsync(string aa, string ab) {
+      FileSizeStateMachine ad = new FileSizeStateMachine();
+      ad.Builder = AsyncTaskMethodBuilder<long>.Create();
+      ad.Owner = this;
+      ad.FileName = aa;
+      ad.Version = ab;
+      ad.State = -1;
+      ad.Builder.Start<FileSizeStateMachine>(ref ad);
+      return ad.Builder.Task;
+    }
+
+    private Task ApplyResourceAsync(FileRequestOptions aa, bool ab) {
+      SaveMetadataOperation ad = new SaveMetadataOperation();
+      ad.Builder = AsyncTaskMethodBuilder.Create();
+      ad.Client = this;
+      ad.Request = aa;
+      ad.Flag = ab;
+      ad.State = -1;
+      ad.Builder.Start<SaveMetadataOperation>(ref ad);
+      return ad.Builder.Task;
+    }
+
+    private Task SetFolderAsync(string aa, bool ab) {
+      SharedLinkOperation ad = new SharedLinkOperation();
+      ad.Builder = AsyncTaskMethodBuilder.Create();
+      ad.Client = this;
+      ad.path = aa;
+      ad.UseExistingLink = ab;
+      ad.State = -1;
+      ad.Builder.Start<SharedLinkOperation>(ref ad);
+      return ad.Builder.Task;
+    }
+
+    private Task SendRequestAsync(string aa, string ab, string ad, TextBuffer2 af, string ah) {
+      MultipartUploadOperation aj = new MultipartUploadOperation();
+      aj.Builder = AsyncTaskMethodBuilder.Create();
+      aj.Client = this;
+      aj.remotePath = aa;
+      aj.fileName = ab;
+      aj.revision = ad;
+      aj.Attributes = af;
+      aj.Content = ah;
+      aj.State = -1;
+      aj.Builder.Start<MultipartUploadOperation>(ref aj);
+      return aj.Builder.Task;
+    }
+
+    protected internal override Task UploadChunkAsync(ByteBuffer2 aa, long ab) {
+      UploadChunkOperation ad = new UploadChunkOperation();
+      ad.Builder = AsyncTaskMethodBuilder.Create();
+      ad.Client = this;
+      ad.Chunk = aa;
+      ad.TotalSize = ab;
+      ad.State = -1;
+      ad.Builder.Start<UploadChunkOperation>(ref ad);
+      return ad.Builder.Task;
+    }
+
+    /// <summary>
+    /// The parameter list for the request is assembled here and then written after the base address
+    /// in the same buffer. When isRefreshing is true, folderItems are left out. That flag is set by
+    /// the resumable-upload clear step and reset by Reset and by initialization.
+    /// </summary>
+    private void BuildRequestUrl(string aa, TextBuffer2 ab) {
+      ab.S(aa);
+      ab.I();
+      int i;
+      if(!isRefreshing) {
+        // Copy all parameters
+        for(i = 0; (i < this.folderItems.Count); i = (i + 1)) {
+          QueryParam prm = ((QueryParam)(this.folderItems[i]));
+          AddHeader(prm.x(), prm.I());
+        }
+      }
+      // A result above -1 means the address already carries its own query. Those pairs are moved
+      // into the parameter list, so they are written again below with the separators chosen there.
+      i = ab.eM('?');
+      if(i > -1) {
+        // Parse query out of url
+        StringList2 qsPairs = new StringList2();
+        this.ParseValues(ab.ek((i + 1)), "&", qsPairs);
+        ab.n(0, i);
+        TextBuffer2 name = new TextBuffer2();
+        TextBuffer2 value = new TextBuffer2();
+        int k;
+        for(k = 0; (k < qsPairs.U()); k = (k + 1)) {
+          name.S(qsPairs.U(k));
+          int j = name.eM('=');
+          // A pair whose '=' sits at position 0 with text after it has no name and is dropped. A
+          // pair with no '=', or with '=' as its last character, takes the else branch and keeps
+          // the whole pair text as its name.
+          if((j >= 0) && (j < (name.W() - 1))) {
+            // query param exists
+            if(j > 0) {
+              value.S(name.ek((j + 1))); //get value
+              name.n(0, j);
+            } else {
+              continue;
+            }
+          } else {
+            value.D();
+          }
+          AddHeader(name.K(), value.K());
+        }
+      }
+
+      // Build url string from parameters
+      for(i = 0; (i < this.AdditionalHeaders.Count); i = (i + 1)) {
+        QueryParam prm = ((QueryParam)(this.AdditionalHeaders[i]));
+        // The first parameter is preceded by '?' and every later one by '&'. For example, two
+        // parameters a and b give "?a=1&b=2" after the base address.
+        ab.r(((i > 0) ? ('&') : ('?')));
+        ab.eO(prm.x());
+        ab.r('=');
+        ab.eO(prm.I());
+      }
+    }
+
+    /// <summary>
+    /// This has no await, so it always finishes on the first MoveNext. State -2 marks it finished,
+    /// and a failure from SetHeaderIn faults the task instead of escaping.
+    /// </summary>
+    private sealed class UpdateFileStateMachine : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public string sourcePath;
+      public string destinationName;
+      public StorageClient session;
+
+      void IAsyncStateMachine.MoveNext() {
+        int tmp = this.state;
+        try {
+          session.SetHeaderIn(session.folderItems, this.sourcePath, destinationName, false);
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    private void SetUserId(string aa) =>
+      base.SetUserAgent(aa);
+
+    private Task<string> ResolvePropertyAsync(CommandRequest aa) =>
+      base.ExecuteBaseRequestAsync(aa);
+
+    /// <summary>
+    /// Restores every setting to its default. Several settings are read back by ReadPropertyMachine
+    /// under different names, so changing a default here changes what a fresh client reports.
+    /// </summary>
+    private sealed class InitializeStateMachine : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public StorageClient session;
+      private TaskAwaiter awaiter;
+
+      void IAsyncStateMachine.MoveNext() {
+        int num = this.state;
+        try {
+          TaskAwaiter awaiter;
+          if(num != 0) {
+            this.session.createLinkAccess = 0;
+            // This is read and written as CreateLinkAllowDownloads, so shared links allow
+            // downloads by default.
+            this.session.isInitialized = true;
+            this.session.downloadType = 0;
+            ((TransferBase)this.session).FragmentBufferSize = -1;
+            // This is read and written as HashSimpleUploads, and it defaults to off.
+            this.session.isConnected = false;
+            this.session.isAuthorized = false;
+            this.session.isRefreshing = false;
+            // A value of -1 in these counts is the unset default, and the same value is restored
+            // by the resumable-upload clear step for FragmentBufferSize.
+            this.session.pendingCount = -1;
+            this.session.maxResults = -1;
+            this.session.maxSearchResults = -1;
+            this.session.isDisposed = false;
+            this.session.thumbnailFormat = 0;
+            this.session.thumbnailSize = 0;
+            this.session.LX("application/json");
+            this.session.iS(1);
+            this.session.pageMetadata.U();
+            this.session.tempBuilder.D();
+            this.session.urlBuilder.D();
+            this.session.queryBuilder.S("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
+            this.session.defaultResourceFields.S("content_created_at,content_modified_at,created_at,created_by,description,etag,expires_at,file_version,id,item_status,modified_at,modified_by,name,owned_by,parent,purged_at,sha1,shared_link,size,sync_state,tags,trashed_at,type");
+            this.session.metadataItems.Clear();
+            this.session.bodyBuilder.D();
+            // The fields before this await are reset even if it fails. Everything after it,
+            // including the token endpoint setup, runs only once it completes without error; on
+            // failure GetResult throws and the task faults with those fields untouched.
+            awaiter = this.session.oauthContext.Y().GetAwaiter();
+            if(!awaiter.IsCompleted) {
+              num = this.state = 0;
+              this.awaiter = awaiter;
+              InitializeStateMachine stateMachine = this;
+              this.builder.AwaitUnsafeOnCompleted<TaskAwaiter, InitializeStateMachine>(ref awaiter, ref stateMachine);
+              return;
+            }
+          } else {
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter);
+            num = this.state = -1;
+          }
+          awaiter.GetResult();
+          // The webhookList entries are what the Resource* settings index into, so clearing it
+          // makes every indexed read fail until it is filled again.
+          this.session.folderItems.Clear();
+          this.session.webhookList.Clear();
+          this.session.thumbnailBytes.l();
+          this.session.fileName.D();
+          this.session.sessionEndpointsStatus.D();
+          this.session.linkBuilder.D();
+          this.session.description.D();
+          this.session.pendingBuilder.D();
+          this.session.scratchBuilder.D();
+          this.session.clientModifiedTime.D();
+          this.session.sessionExpiresAt.D();
+          this.session.sessionTimestamp.D();
+          this.session.fieldList.D();
+          this.session.userAgentBuilder.D();
+          this.session.tokenManager.g("https://app.box.com/api/oauth2/authorize", "https://api.box.com/oauth2/token", "");
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    /// <summary>
+    /// The base authorization step must finish before this class's defaults are reset. If it
+    /// throws, InitializeAsync is never started.
+    /// </summary>
+    private sealed class AuthorizeStateMachine : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public StorageClient session;
+      private TaskAwaiter awaiter;
+
+      void IAsyncStateMachine.MoveNext() {
+        int num = this.state;
+        try {
+          TaskAwaiter awaiter;
+          AuthorizeStateMachine stateMachine;
+          // State 0 resumes after the first await, and state 1 resumes after InitializeAsync. Any
+          // other value is a fresh start.
+          if((num != 0) && (num != 1)) {
+            awaiter = this.session.EnsureAuthorizedAsync2().GetAwaiter();
+            if(!awaiter.IsCompleted) {
+              num = this.state = 0;
+              this.awaiter = awaiter;
+              stateMachine = this;
+              this.builder.AwaitUnsafeOnCompleted<TaskAwaiter, AuthorizeStateMachine>(ref awaiter, ref stateMachine);
+              return;
+            }
+            awaiter.GetResult();
+          } else if(num == 0) {
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter);
+            num = this.state = -1;
+            awaiter.GetResult();
+          }
+          // After resuming from state 0 the state is back to -1, so control falls through to start
+          // InitializeAsync here.
+          if(num != 1) {
+            awaiter = this.session.InitializeAsync().GetAwaiter();
+            if(!awaiter.IsCompleted) {
+              num = this.state = 1;
+              this.awaiter = awaiter;
+              stateMachine = this;
+              this.builder.AwaitUnsafeOnCompleted<TaskAwaiter, AuthorizeStateMachine>(ref awaiter, ref stateMachine);
+              return;
+            }
+          } else {
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter);
+            num = this.state = -1;
+          }
+          awaiter.GetResult();
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    /// <summary>
+    /// Resolves named settings. When query.a() is true the current value is returned as text.
+    /// Otherwise the value is stored and "" is returned. Names not matched here go first to
+    /// tokenManager and then to the base class.
+    /// </summary>
+    private sealed class ReadPropertyMachine : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder<string> builder;
+      public CommandRequest query;
+      public StorageClient session;
+      private int createdIndex;
+      private int modifiedIndex;
+      private int expirationIndex;
+      private int purgeIndex;
+      private int canDownloadIndex;
+      private int downloadUrlIndex;
+      private int sharedLinkIndex;
+      private string pluginValue;
+      private string logLevelValue;
+      private string mappedValue;
+      private string fallbackValue;
+      private TaskAwaiter<string> awaiter;
+
+      void IAsyncStateMachine.MoveNext() {
+        int num = state;
+        string result;
+        try {
+          TaskAwaiter<string> awaiter;
+          ReadPropertyMachine stateMachine;
+          // States 0 to 4 are the resume points of the five awaits below. State 2 must still run
+          // the base call after tokenManager finishes, so it re-enters the await chain instead of
+          // returning.
+          switch(num) {
+          case 0:
+          case 1:
+          case 2:
+          case 3:
+          case 4:
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter<string>);
+            this.state = -1;
+            if(num == 0) {
+              this.pluginValue = awaiter.GetResult();
+              result = this.pluginValue;
+            } else if(num == 1) {
+              this.logLevelValue = awaiter.GetResult();
+              result = this.logLevelValue;
+            } else if(num == 2) {
+              awaiter.GetResult();
+              awaiter = this.session.ResolvePropertyAsync(this.query).GetAwaiter();
+              if(!awaiter.IsCompleted) {
+                num = this.state = 3;
+                this.awaiter = awaiter;
+                stateMachine = this;
+                this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                return;
+              }
+              this.mappedValue = awaiter.GetResult();
+              result = this.mappedValue;
+            } else if(num == 3) {
+              this.mappedValue = awaiter.GetResult();
+              result = this.mappedValue;
+            } else {
+              this.fallbackValue = awaiter.GetResult();
+              result = this.fallbackValue;
+            }
+            break;
+          default:
+            // AccountMaxFileSize, UploadExpDate and the Resource* names match only when query.a()
+            // is true. A write to them is not rejected here; it falls through to tokenManager or
+            // the base class.
+            if(this.query.H("AccountMaxFileSize") && this.query.a()) {
+              result = this.session.pageMetadata.S().ToString() ?? "";
+            } else if(this.query.H("ClientCreatedTime")) {
+              if(this.query.a()) {
+                result = this.session.scratchBuilder.K();
+              } else {
+                this.session.scratchBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("ClientModifiedTime")) {
+              if(this.query.a()) {
+                result = this.session.clientModifiedTime.K();
+              } else {
+                this.session.clientModifiedTime.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("CreateLinkAccess")) {
+              if(this.query.a()) {
+                result = this.session.GetCreateLinkAccess().ToString() ?? "";
+              } else {
+                this.session.SetCreateLinkAccess(this.query.J());
+                result = "";
+              }
+            } else if(this.query.H("CreateLinkAllowDownloads")) {
+              if(this.query.a()) {
+                result = this.session.isInitialized ? "True" : "False";
+              } else {
+                this.session.isInitialized = this.query.T();
+                result = "";
+              }
+            } else if(this.query.H("CreateLinkExpiration")) {
+              if(this.query.a()) {
+                result = this.session.tempBuilder.K();
+              } else {
+                this.session.tempBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("CreateLinkPassword")) {
+              if(this.query.a()) {
+                result = this.session.urlBuilder.K();
+              } else {
+                this.session.urlBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("DefaultAccountFields")) {
+              if(this.query.a()) {
+                result = this.session.queryBuilder.K();
+              } else {
+                this.session.queryBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("DefaultResourceFields")) {
+              if(this.query.a()) {
+                result = this.session.defaultResourceFields.K();
+              } else {
+                this.session.defaultResourceFields.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("HashSimpleUploads")) {
+              if(this.query.a()) {
+                result = this.session.isConnected ? "True" : "False";
+              } else {
+                this.session.isConnected = this.query.T();
+                result = "";
+              }
+            } else if(this.query.H("MaxResults")) {
+              if(this.query.a()) {
+                result = this.session.GetMaxResults().ToString() ?? "";
+              } else {
+                this.session.SetMaxResults(this.query.J());
+                result = "";
+              }
+            } else if(this.query.H("MaxSearchResults")) {
+              if(this.query.a()) {
+                result = this.session.GetMaxSearchResults().ToString() ?? "";
+              } else {
+                this.session.SetMaxSearchResults(this.query.J());
+                result = "";
+              }
+            } else if(this.query.H("MetadataUpdateOrder")) {
+              if(this.query.a()) {
+                result = this.session.bodyBuilder.K();
+              } else {
+                this.session.bodyBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("ResourceClientCreatedTime") && this.query.a()) {
+              // The index must lie in 0..webhookList.Count-1, or ApiException 605 is thrown. For
+              // example, with 3 entries, index 3 fails.
+              this.createdIndex = this.query.H();
+              if(this.createdIndex < 0 || this.createdIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.createdIndex]).n();
+            } else if(this.query.H("ResourceClientModifiedTime") && this.query.a()) {
+              this.modifiedIndex = this.query.H();
+              if(this.modifiedIndex < 0 || this.modifiedIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.modifiedIndex]).H();
+            } else if(this.query.H("ResourceExpirationTime") && this.query.a()) {
+              this.expirationIndex = this.query.H();
+              if(this.expirationIndex < 0 || this.expirationIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.expirationIndex]).a();
+            } else if(this.query.H("ResourcePurgeTime") && this.query.a()) {
+              this.purgeIndex = this.query.H();
+              if(this.purgeIndex < 0 || this.purgeIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.purgeIndex]).bH();
+            } else if(this.query.H("ResourceSharedLinkCanDownload") && this.query.a()) {
+              this.canDownloadIndex = this.query.H();
+              if(this.canDownloadIndex < 0 || this.canDownloadIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = (((FileRequestOptions)this.session.webhookList[this.canDownloadIndex]).bf() ? "True" : "False");
+            } else if(this.query.H("ResourceSharedLinkDownloadURL") && this.query.a()) {
+              this.downloadUrlIndex = this.query.H();
+              if(this.downloadUrlIndex < 0 || this.downloadUrlIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.downloadUrlIndex]).bj();
+            } else if(this.query.H("ResourceSharedLinkExpiration") && this.query.a()) {
+              this.sharedLinkIndex = this.query.H();
+              if(this.sharedLinkIndex < 0 || this.sharedLinkIndex >= this.session.webhookList.Count) {
+                throw new ApiException(605, "Invalid index.");
+              }
+              result = ((FileRequestOptions)this.session.webhookList[this.sharedLinkIndex]).bm();
+            } else if(this.query.H("RetryAfter")) {
+              if(this.query.a()) {
+                result = this.session.linkBuilder.K();
+              } else {
+                this.session.linkBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("ThumbnailFormat")) {
+              if(this.query.a()) {
+                result = this.session.GetThumbnailFormat().ToString() ?? "";
+              } else {
+                this.session.SetThumbnailFormat(this.query.J());
+                result = "";
+              }
+            } else if(this.query.H("ThumbnailSize")) {
+              if(this.query.a()) {
+                result = this.session.GetThumbnailSize().ToString() ?? "";
+              } else {
+                this.session.SetThumbnailSize(this.query.J());
+                result = "";
+              }
+            } else if(this.query.H("UploadExpDate") && this.query.a()) {
+              result = this.session.sessionExpiresAt.K();
+            } else if(this.query.H("UploadFragmentSize") || this.query.H("FragmentSize")) {
+              if(this.query.a()) {
+                result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
+              } else {
+                result = "";
+              }
+            } else if(this.query.H("UploadTempFile")) {
+              if(this.query.a()) {
+                result = this.session.pendingBuilder.K();
+              } else {
+                this.session.pendingBuilder.S(this.query.U());
+                result = "";
+              }
+            } else if(this.query.H("VersionId")) {
+              if(this.query.a()) {
+                result = this.session.sessionTimestamp.K();
+              } else {
+                this.session.sessionTimestamp.S(this.query.U());
+                result = "";
+              }
+            } else if(this.session.tokenManager != null && this.session.tokenManager.r(this.query)) {
+              awaiter = this.session.tokenManager.p(this.query).GetAwaiter();
+              if(!awaiter.IsCompleted) {
+                num = this.state = 0;
+                this.awaiter = awaiter;
+                stateMachine = this;
+                this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                return;
+              }
+              this.pluginValue = awaiter.GetResult();
+              result = this.pluginValue;
+            } else if(this.query.H("LogLevel")) {
+              if(this.query.a()) {
+                awaiter = this.session.ResolvePropertyAsync(this.query).GetAwaiter();
+                if(!awaiter.IsCompleted) {
+                  num = this.state = 1;
+                  this.awaiter = awaiter;
+                  stateMachine = this;
+                  this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                  return;
+                }
+                this.logLevelValue = awaiter.GetResult();
+                result = this.logLevelValue;
+              } else {
+                awaiter = this.session.tokenManager.p(this.query).GetAwaiter();
+                if(!awaiter.IsCompleted) {
+                  num = this.state = 2;
+                  this.awaiter = awaiter;
+                  stateMachine = this;
+                  this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                  return;
+                }
+                awaiter.GetResult();
+                awaiter = this.session.ResolvePropertyAsync(this.query).GetAwaiter();
+                if(!awaiter.IsCompleted) {
+                  num = this.state = 3;
+                  this.awaiter = awaiter;
+                  stateMachine = this;
+                  this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                  return;
+                }
+                this.mappedValue = awaiter.GetResult();
+                result = this.mappedValue;
+              }
+            } else {
+              awaiter = this.session.ResolvePropertyAsync(this.query).GetAwaiter();
+              if(!awaiter.IsCompleted) {
+                num = this.state = 4;
+                this.awaiter = awaiter;
+                stateMachine = this;
+                this.builder.AwaitUnsafeOnCompleted<TaskAwaiter<string>, ReadPropertyMachine>(ref awaiter, ref stateMachine);
+                return;
+              }
+              this.fallbackValue = awaiter.GetResult();
+              result = this.fallbackValue;
+            }
+            break;
+          }
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult(result);
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    private sealed partial class CopyResourceStateMachine : IAsyncStateMachine {
+      public int State;
+      public AsyncTaskMethodBuilder<string> Builder;
+      public string ResourceId;
+      public string ParentId;
+      public string Name;
+      public StorageClient Owner;
+      private TextBuffer2 request;
+      private bool hasFile;
+      private string result;
+      private TaskAwaiter voidAwaiter;
+      private TaskAwaiter<string> stringAwaiter;
+    }
+
+    /// <summary>
+    /// Ends a resumable upload. The resume address must be non-empty, or CheckNotEmpty stops the
+    /// call before anything is sent.
+    /// </summary>
+    private sealed class CreateFolderStateMachine2 : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public StorageClient session;
+      private TaskAwaiter awaiter;
+
+      void IAsyncStateMachine.MoveNext() {
+        int num = this.state;
+        try {
+          TaskAwaiter awaiter;
+          if(num != 0) {
+            this.session.CheckNotEmpty(this.session.sessionEndpointsStatus.K(), "ResumeURL must be set before calling this method.");
+            // This makes BuildRequestUrl leave out folderItems for this request. It stays true
+            // until Reset or initialization, including when the send fails.
+            this.session.isRefreshing = true;
+            awaiter = this.session.SendRequestAsync2(this.session.sessionEndpointsStatus.K(), 6, "", false).GetAwaiter();
+            if(!awaiter.IsCompleted) {
+              num = this.state = 0;
+              this.awaiter = awaiter;
+              CreateFolderStateMachine2 stateMachine = this;
+              this.builder.AwaitUnsafeOnCompleted<TaskAwaiter, CreateFolderStateMachine2>(ref awaiter, ref stateMachine);
+              return;
+            }
+          } else {
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter);
+            num = this.state = -1;
+          }
+          awaiter.GetResult();
+          // This runs only after the send succeeds. On failure the resume address, expiry and
+          // start byte are kept. On success they return to the same defaults initialization uses.
+          this.session.sessionEndpointsStatus.D();
+          this.session.sessionExpiresAt.D();
+          this.session.StartByte = 0L;
+          ((TransferBase)this.session).FragmentBufferSize = -1;
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    /// <summary>
+    /// The token step must complete before the user agent is set, because the value passed to
+    /// SetUserId is read from tokenManager afterwards.
+    /// </summary>
+    private sealed class AuthorizeMachine : IAsyncStateMachine {
+      public int state;
+      public AsyncTaskMethodBuilder builder;
+      public StorageClient session;
+      private TaskAwaiter awaiter;
+
+      void IAsyncStateMachine.MoveNext() {
+        int num = this.state;
+        try {
+          TaskAwaiter awaiter;
+          if(num != 0) {
+            awaiter = this.session.tokenManager.v(true).GetAwaiter();
+            if(!awaiter.IsCompleted) {
+              num = this.state = 0;
+              this.awaiter = awaiter;
+              AuthorizeMachine stateMachine = this;
+              this.builder.AwaitUnsafeOnCompleted<TaskAwaiter, AuthorizeMachine>(ref awaiter, ref stateMachine);
+              return;
+            }
+          } else {
+            awaiter = this.awaiter;
+            this.awaiter = default(TaskAwaiter);
+            num = this.state = -1;
+          }
+          awaiter.GetResult();
+          this.session.SetUserId(this.session.tokenManager.M());
+        } catch(Exception exception) {
+          this.state = -2;
+          this.builder.SetException(exception);
+          return;
+        }
+        this.state = -2;
+        this.builder.SetResult();
+      }
+
+      [DebuggerHidden]
+      void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+      }
+    }
+
+    protected internal override Task UploadFragmentAsync(string aa, int ab, byte[] ad, int af, bool ah) {
+      UploadBufferOperation aj = new UploadBufferOperation();
+      aj.Builder = AsyncTaskMethodBuilder.Create();
+      aj.Client = this;
+      aj.path = aa;
+      aj.Offset = ab;
+      aj.Buffer = ad;
+      aj.Count = af;
+      aj.IsLast = ah;
+      aj.State = -1;
+      aj.Builder.Start<UploadBufferOperation>(ref aj);
+      return aj.Builder.Task;
+    }
+
+    /// <summary>
+    /// This and the two forwarders below drop the event without error when no listener is attached.
+    /// </summary>
+    public override void FireFragmentComplete(int aa, int ab, bool[] ad) {
+      if(listener != null) {
+        listener.FireFragmentComplete(aa, ab, ad);
+      }
+    }
+
+    public void FireMetadataList(string aa, string ab, int ad, string af, string ah, string aj) {
+      if(listener != null) {
+        listener.FireMetadataList(aa, ab, ad, af, ah, aj);
+      }
+    }
+
+    public void FireResourceList(string aa, string ab, string ad, int af, string ah, string aj, long al, string an, string ap, string ar, bool @as, string au) {
+      if(listener != null) {
+        listener.FireResourceList(aa, ab, ad, af, ah, aj, al, an, ap, ar, @as, au);
+      }
+    }
+
+    /// <summary>
+    /// A disposed client keeps its flags. Otherwise clearing isRefreshing here makes the next
+    /// request copy folderItems again.
+    /// </summary>
+    protected internal override void Reset() {
+      if(!isDisposed) {
+        this.isAuthorized = false;
+        this.isRefreshing = false;
+        base.ResetRequestState();
+      }
+    }
+
+    protected internal override Task ApplyQueryAsync(TextBuffer2 aa) {
+      ResponseStateMachine ab = new ResponseStateMachine();
+      ab.Builder = AsyncTaskMethodBuilder.Create();
+      ab.Owner = this;
+      ab.Log = aa;
+      ab.State = -1;
+      ab.Builder.Start<ResponseStateMachine>(ref ab);
+      return ab.Builder.Task;
+    }
+  }
+}

@@ -1,0 +1,224 @@
+using System;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	internal partial class StorageClient : ClientBase, IFileResource, ICertificateHolder, ICloudClient {
+		/// <summary>
+		/// Reads one file or folder entry under prefix into item. The /type step runs first. An
+		/// unsupported type throws error 600 before any field is set on item.
+		/// </summary>
+		protected async Task ParseResourceAsync(string prefix, FileRequestOptions item)
+		{
+			TextBuffer2 buffer = new TextBuffer2();
+			this.Q(prefix, "/type");
+			buffer.S(base.I());
+			if (buffer.Z("file_version") || buffer.eQ("file"))
+			{
+				item.ps(0);
+			}
+			else
+			{
+				if (!buffer.Z("folder"))
+				{
+					throw new ApiException(600, "Couldn't parse resource; unsupported type.");
+				}
+				item.ps(1);
+			}
+			if (await this.t(prefix, "/content_created_at") && !this.pJ())
+			{
+				item.p(base.I());
+			}
+			if (await this.t(prefix, "/content_modified_at") && !this.pJ())
+			{
+				item.v(base.I());
+			}
+			if (await this.t(prefix, "/created_by/login"))
+			{
+				item.a(base.I());
+			}
+			if (await this.t(prefix, "/created_at") && !this.pJ())
+			{
+				item.q(base.I());
+			}
+			if (await this.t(prefix, "/description"))
+			{
+				item.l(base.I());
+			}
+			if (await this.t(prefix, "/etag") && !this.pJ())
+			{
+				item.D(base.I());
+			}
+			if (await this.t(prefix, "/expires_at") && !this.pJ())
+			{
+				item.U(base.I());
+			}
+			if (await this.t(prefix, "/sha1"))
+			{
+				item.o(base.I());
+			}
+			// For a file_version, the raw id goes to py. Otherwise it goes through
+			// BuildResourceId, whose flag depends on item.bl(). This step must therefore stay
+			// after the type step.
+			if (await this.t(prefix, "/id"))
+			{
+				if (buffer.Z("file_version"))
+				{
+					item.py(base.I());
+				}
+				else
+				{
+					item.F(this.BuildResourceId(base.I(), item.bl() == 0));
+				}
+			}
+			if (await this.t(prefix, "/modified_by/login"))
+			{
+				item.T(base.I());
+			}
+			if (await this.t(prefix, "/modified_at"))
+			{
+				item.e(base.I());
+			}
+			if (await this.t(prefix, "/name"))
+			{
+				item.Z(base.I());
+			}
+			if (await this.t(prefix, "/owned_by/login"))
+			{
+				item.pm(base.I());
+			}
+			// The parent id is always built with the file flag set to false.
+			if (await this.t(prefix, "/parent/id"))
+			{
+				item.pp(this.BuildResourceId(base.I(), false));
+			}
+			if (await this.t(prefix, "/purged_at") && !this.pJ())
+			{
+				item.pv(base.I());
+			}
+			// The shared-link fields below are read only when this outer check passes.
+			if (await this.t(prefix, "/shared_link") && !this.pJ())
+			{
+				if (await this.t(prefix, "/shared_link/url"))
+				{
+					item.pc(base.I());
+				}
+				if (await this.t(prefix, "/shared_link/effective_access"))
+				{
+					item.pa(this.GetCollaborationRole(base.I()));
+				}
+				if (await this.t(prefix, "/shared_link/permissions/can_download"))
+				{
+					item.pj(base.v());
+				}
+				if (await this.t(prefix, "/shared_link/download_url") && !this.pJ())
+				{
+					item.pN(base.I());
+				}
+				if (await this.t(prefix, "/shared_link/unshared_at") && !this.pJ())
+				{
+					item.pR(base.I());
+				}
+				if (await this.t(prefix, "/shared_link/is_password_enabled"))
+				{
+					item.pq(base.v());
+				}
+			}
+			if (await this.t(prefix, "/size"))
+			{
+				item.pl(base.Z());
+			}
+			if (await this.t(prefix, "/sync_state"))
+			{
+				item.pD(this.GetSyncState(base.I()));
+			}
+			if (await this.t(prefix, "/tags"))
+			{
+				StringList2 tags = new StringList2();
+				this.M(tags);
+				this.I(tags, ",", buffer);
+				item.pw(buffer.K());
+			}
+			if (await this.t(prefix, "/item_status"))
+			{
+				item.pU(((CharsetHolder)this).C("active", base.I()) != 0);
+			}
+			if (await this.t(prefix, "/trashed_at") && !this.pJ())
+			{
+				item.pi(base.I());
+			}
+			// This runs last, so its value replaces any value stored by the file_version /id step
+			// above.
+			if (await this.t(prefix, "/file_version/id"))
+			{
+				item.py(base.I());
+			}
+		}
+	
+		/// <summary>
+		/// Tries /json/id first, then the id of entry [1] under /json/entries. Throws error 600 if
+		/// neither is found.
+		/// </summary>
+		protected async Task<string> ParseResourceIdAsync(bool isFile)
+		{
+			if (await this.l("/json/id"))
+			{
+				return this.BuildResourceId(base.I(), isFile);
+			}
+			if (await this.t("/json/entries", "/[1]/id"))
+			{
+				return this.BuildResourceId(base.I(), isFile);
+			}
+			throw new ApiException(600, "Cannot parse resource Id from response.");
+		}
+	
+		protected async Task CompleteRequestAsync(string requestPath, string requestBody)
+		{
+			this.isRefreshing = true;
+			this.LX("application/json");
+			await this.T(requestPath, 2, requestBody);
+			this.ReadSessionInfo();
+		}
+	
+		/// <summary>
+		/// Gathers the parts from every page into parts, joined by commas. parts is cleared before
+		/// the first request.
+		/// </summary>
+		private async Task ListUploadedFragmentsAsync(TextBuffer2 parts)
+		{
+			TextBuffer2 url = new TextBuffer2();
+			this.jy(this.sessionEndpointsStatus.K(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
+			url.S(this.sessionEndpointsStatus.K());
+			url.v("/parts");
+			this.LX("");
+			parts.D();
+			TextBuffer2 page = new TextBuffer2();
+			do
+			{
+				this.isRefreshing = true;
+				// The first request carries no offset because page starts empty.
+				if (page.W() > 0)
+				{
+					this.jR("offset", page.K());
+				}
+				await this.T(url.K(), 1, "");
+				this.due.e(true);
+				if (!await this.c("/json/entries", page))
+				{
+					throw new ApiException(600, "Failed to commit resumable upload.");
+				}
+				page.n(page.eM('[') + 1, page.el(']'));
+				page.x();
+				// A comma goes only between pages, so the result never starts with one.
+				if (parts.W() > 0)
+				{
+					parts.r(',');
+				}
+				parts.v(page.K());
+				// page is reused. What it holds after this call is sent as the offset on the next
+				// pass, and an empty page ends the loop.
+				await this.BuildRequestAsync(page);
+			}
+			while (page.W() > 0);
+		}
+	}
+}

@@ -1,0 +1,1499 @@
+using System;
+using System.Security.Cryptography;
+using System.IO;
+
+namespace CloudStorage {
+  internal abstract class TransferBase : HttpRequestSender {
+    protected internal bool AccumulatePages;
+    private bool AllowTransferEventOnly;
+    protected internal long TransferredDataLimit;
+    protected internal int EncryptionAlgorithm;
+    protected internal int EncryptionKdf;
+    protected internal int FragmentBufferSize;
+    protected internal bool Overwrite;
+    protected internal bool ProgressAbsolute;
+    protected internal int ProgressStepValue;
+    protected internal long StartByte;
+    protected internal bool UsePlatformHash;
+    protected internal bool AutoCloseFlag;
+    protected internal bool LogRequestResponse;
+    private int FragmentCount;
+    private int FragmentIndex;
+    private bool Interrupted;
+    protected internal bool DisableResume;
+    private int ProgressState;
+    private long ProgressBase;
+    private int LastPercent;
+    private long ProgressCurrent;
+    private int ProgressNesting;
+    private long ProgressTotal;
+    private string CachedHashName;
+
+    protected internal abstract System.Threading.Tasks.Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag);
+    protected internal abstract System.Threading.Tasks.Task ReportErrorAsync(TextBuffer2 body);
+    protected internal abstract System.Threading.Tasks.Task SendBodyAsync(TextBuffer2 body);
+
+    protected internal TextBuffer2 DownloadTempFile = new TextBuffer2();
+    protected internal TextBuffer2 EncryptionIvBuffer = new TextBuffer2();
+    protected internal TextBuffer2 EncryptionKeyBuffer = new TextBuffer2();
+    protected internal TextBuffer2 EncryptionPasswordBuffer = new TextBuffer2();
+    protected internal LocalFileHolder LocalFileStore = new LocalFileHolder();
+    protected internal TextBuffer2 RangeHeader = new TextBuffer2();
+    protected internal TextBuffer2 RawRequestBuffer = new TextBuffer2();
+    protected internal TextBuffer2 RawResponseBuffer = new TextBuffer2();
+    protected internal TextBuffer2 TempPathBuffer = new TextBuffer2();
+    private ICertificateHolder EventOwner = null;
+    protected internal IAuthMethod DownloadStream = null;
+    protected internal IAuthMethod UploadStream = null;
+    protected internal ObjectList2 RequestHeaders = new ObjectList2();
+    protected internal ObjectList2 AdditionalHeaders = new ObjectList2();
+    protected internal TextBuffer2 ExtraBuffer = new TextBuffer2();
+    private System.Security.Cryptography.HashAlgorithm CachedHash = null;
+
+    public TransferBase(object owner, object ints) : base(owner, ints) {
+      if (owner is ICertificateHolder) EventOwner = (ICertificateHolder)owner;
+      AsyncHelper.J(InitAsync());
+    }
+
+    private async System.Threading.Tasks.Task InitAsync() {
+      AccumulatePages = true;
+      LogRequestResponse = false;
+      DownloadStream = null;
+      TransferredDataLimit = 0L;
+      EncryptionAlgorithm = 0;
+      EncryptionKdf = 0;
+      FragmentCount = 0;
+      FragmentIndex = 0;
+      FragmentBufferSize = 10485760;
+      Interrupted = false;
+      Overwrite = false;
+      ProgressAbsolute = true;
+      ProgressNesting = 0;
+      ProgressStepValue = 1;
+      DisableResume = false;
+      StartByte = 0L;
+      UploadStream = null;
+      SetUsePlatformHash(true);
+      AutoCloseFlag = false;
+      EndProgress();
+      ClearLogs();
+      mB(1048576);
+      CachedHashName = "";
+      DownloadTempFile.D();
+      EncryptionIvBuffer.D();
+      EncryptionKeyBuffer.D();
+      EncryptionPasswordBuffer.D();
+      LocalFileStore.Vk();
+      RequestHeaders.Clear();
+      AdditionalHeaders.Clear();
+      RangeHeader.D();
+      ExtraBuffer.D();
+      TempPathBuffer.D();
+      await ((CharsetHolder)this).J("AlwaysFireStartTransfer=True");
+      AllowTransferEventOnly = false;
+      awn.D("utf-8");
+      awn.W("utf-8");
+    }
+
+    // ——— get methods ————————————————————————————
+
+    public int GetEncryptionAlgorithm() {
+      return EncryptionAlgorithm;
+    }
+
+    public void SetEncryptionAlgorithm(int value) {
+      if (value < 0 || value > 12) throw new ApiException(202, "Invalid encryption algorithm.");
+      EncryptionAlgorithm = value;
+    }
+
+    public string GetEncryptionIv() {
+      return EncryptionIvBuffer.K();
+    }
+
+    public void SetEncryptionIv(string value) {
+      EncryptionIvBuffer.S(value);
+    }
+
+    public string GetEncryptionKey() {
+      return EncryptionKeyBuffer.K();
+    }
+
+    public void SetEncryptionKey(string value) {
+      EncryptionKeyBuffer.S(value);
+    }
+
+    public string GetEncryptionPassword() {
+      return EncryptionPasswordBuffer.K();
+    }
+
+    public void SetEncryptionPassword(string value) {
+      EncryptionPasswordBuffer.S(value);
+    }
+
+    public int GetEncryptionKdf() {
+      return EncryptionKdf;
+    }
+
+    public void SetEncryptionKdf(int value) {
+      if (value < 0 || value > 1) throw new ApiException(202, "Invalid KDF algorithm.");
+      EncryptionKdf = value;
+    }
+
+    public virtual int GetFragmentSize() {
+      return FragmentBufferSize;
+    }
+
+    public virtual void SetFragmentSize(int value) {
+      if (value < 1 || value > Int32.MaxValue) throw new ApiException(202, "Valid values for FragmentSize are 1 to 2147483647, inclusive.");
+      FragmentBufferSize = value;
+    }
+
+    public string GetLocalFile() {
+      return this.GetLocalFilePath();
+    }
+
+    public void SetLocalFile(string value) {
+      LocalFileStore.J(value);
+      if (LocalFileStore.uz() != 0) {
+        AsyncHelper.J(SetDownloadStreamAsync(null));
+        AsyncHelper.J(SetUploadStreamAsync(null));
+      }
+    }
+
+    public string GetLocalFilePath() {
+      return LocalFileStore.VA();
+    }
+
+    public LocalFileHolder GetLocalFileStore() {
+      return LocalFileStore;
+    }
+
+    public async System.Threading.Tasks.Task ResetLocalFileAsync(LocalFileHolder value) {
+      LocalFileStore.C(value);
+      if (LocalFileStore.uz() != 0) {
+        await SetDownloadStreamAsync(null);
+        await SetUploadStreamAsync(null);
+      }
+    }
+
+    protected internal virtual void OnLocalFileSet(LocalFileHolder value) {
+    }
+
+    public bool GetOverwrite() {
+      return this.Overwrite;
+    }
+
+    public void SetOverwrite(bool value) {
+      this.Overwrite = value;
+    }
+
+    public int GetProgressStep() {
+      return ProgressStepValue;
+    }
+
+    public void SetProgressStep(int value) {
+      if (value < 0 || value > 99) throw new ApiException(202, "Valid values for ProgressStep are 0 to 99, inclusive.");
+      ProgressStepValue = value;
+    }
+
+    public long GetStartByte() {
+      return StartByte;
+    }
+
+    public void SetStartByte(long value) {
+      StartByte = value < 0 ? 0 : value;
+    }
+
+    public bool GetAutoClose() {
+      return AutoCloseFlag;
+    }
+
+    public void SetAutoClose(bool value) {
+      AutoCloseFlag = value;
+    }
+
+    public void SetUsePlatformHash(bool value) {
+      if (value != this.UsePlatformHash) {
+        CachedHash = null;
+        this.UsePlatformHash = value;
+      }
+    }
+
+    // ——— public methods ————————————————————————————
+
+    public override async System.Threading.Tasks.Task ExecuteBaseAsync() {
+      await base.ExecuteBaseAsync();
+      ij(0L);
+      await InitAsync();
+    }
+
+    protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest args) {
+      if (args.H("AccumulatePages")) {
+        if (args.a()) return AccumulatePages ? "True" : "False";
+        AccumulatePages = args.T();
+      }
+      else if (args.H("AllowTransferEventOnly")) {
+        if (args.a()) return AllowTransferEventOnly ? "True" : "False";
+        AllowTransferEventOnly = args.T();
+      }
+      else if (args.H("DownloadTempFile")) {
+        if (args.a()) return DownloadTempFile.K();
+        DownloadTempFile.S(args.U());
+      }
+      else if (args.H("EncryptionIV")) {
+        if (args.a()) return GetEncryptionIv();
+        SetEncryptionIv(args.U());
+      }
+      else if (args.H("EncryptionKey")) {
+        if (args.a()) return GetEncryptionKey();
+        SetEncryptionKey(args.U());
+      }
+      else if (args.H("EncryptionPasswordKDF")) {
+        if (args.a()) return GetEncryptionKdf().ToString() ?? "";
+        SetEncryptionKdf(args.J());
+      }
+      else if (args.H("FragmentSize")) {
+        if (args.a()) return GetFragmentSize().ToString() ?? "";
+        SetFragmentSize(args.J());
+      }
+      else if (args.H("Interrupt")) {
+        if (args.a())
+          await base.d();
+      }
+      else if (args.H("ProgressAbsolute")) {
+        if (args.a()) return ProgressAbsolute ? "True" : "False";
+        ProgressAbsolute = args.T();
+      }
+      else if (args.H("ProgressStep")) {
+        if (args.a()) return GetProgressStep().ToString() ?? "";
+        SetProgressStep(args.J());
+      }
+      else if (args.H("RawRequest") || args.H("FullRequest")) {
+        if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
+        if (args.a()) return RawRequestBuffer.K();
+      }
+      else if (args.H("RawResponse") || args.H("FullResponse")) {
+        if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
+        if (args.a()) return RawResponseBuffer.K();
+      }
+      else if (args.H("TempPath")) {
+        if (args.a()) return TempPathBuffer.K();
+        TempPathBuffer.S(args.U());
+      }
+      else if (args.H("TransferredDataLimit")) {
+        if (args.a()) return TransferredDataLimit.ToString() ?? "";
+        TransferredDataLimit = args.K();
+      }
+      else if (args.H("UsePlatformHash")) {
+        if (args.a()) return UsePlatformHash ? "True" : "False";
+        SetUsePlatformHash(args.T());
+      }
+      else {
+        return await base.ExecuteBaseRequestAsync(args);
+      }
+
+      return "";
+    }
+
+    public override async System.Threading.Tasks.Task d() {
+      Interrupted = true;
+      await base.d();
+    }
+
+    public async System.Threading.Tasks.Task SetDownloadStreamAsync(IAuthMethod value) {
+      DownloadStream = value;
+      if (DownloadStream != null) LocalFileStore.Vk();
+    }
+
+    public async System.Threading.Tasks.Task SetUploadStreamAsync(IAuthMethod value) {
+      UploadStream = value;
+      if (UploadStream != null) LocalFileStore.Vk();
+    }
+
+    // ——— protected methods ————————————————————————————
+
+    protected internal void ThrowIfInterrupted() {
+      if (Interrupted) {
+        Interrupted = false;
+        throw new ApiException(301, "Interrupted.");
+      }
+    }
+
+    protected internal int ParseHttpMethod(string method, int defaultAction) {
+      if (((CharsetHolder)this).C("GET", method) == 0) return 1;
+      else if (((CharsetHolder)this).C("POST", method) == 0) return 2;
+      else if (((CharsetHolder)this).C("HEAD", method) == 0) return 3;
+      else if (((CharsetHolder)this).C("PUT", method) == 0) return 5;
+      else if (((CharsetHolder)this).C("DELETE", method) == 0) return 6;
+      else if (((CharsetHolder)this).C("PATCH", method) == 0) return 7;
+      else if (((CharsetHolder)this).C("MOVE", method) == 0) return 8;
+      else return defaultAction;
+    }
+
+    protected internal void WriteHttpMethod(int action, TextBuffer2 output) {
+      switch (action) {
+        case 1:
+          output.S("GET");
+          break;
+        case 2:
+          output.S("POST");
+          break;
+        case 3:
+          output.S("HEAD");
+          break;
+        case 5:
+          output.S("PUT");
+          break;
+        case 6:
+          output.S("DELETE");
+          break;
+        case 7:
+          output.S("PATCH");
+          break;
+        case 8:
+          output.S("MOVE");
+          break;
+        default:
+          throw new ApiException(202, "Invalid HTTP action.");
+      }
+    }
+
+    protected internal bool IsTransferring() {
+      return ProgressState != 0;
+    }
+
+    protected internal void SeekUploadStream(long position) {
+      if (UploadStream == null || position < 0L) return;
+      try {
+        UploadStream.g.Seek(position, System.IO.SeekOrigin.Begin);
+      }
+      catch (System.IO.IOException ex) {
+        throw new ApiException(612, ApiException.b(ex));
+      }
+    }
+
+    protected internal long GetUploadPosition() {
+      if (UploadStream == null) {
+        return -1L;
+      }
+      else {
+        if (!UploadStream.uL()) throw new ApiException(612, "Upload stream must support seeking.");
+        return UploadStream.g.Position;
+      }
+    }
+
+    protected internal void ApplyDataLimit(bool enable) {
+      ij(enable ? TransferredDataLimit : 0L);
+    }
+
+    protected internal void ComputeFileHash(string algorithm, string fileName, ByteBuffer2 data, ByteBuffer2 fallback, bool closeStream, bool hexOutput, TextBuffer2 output) {
+      byte[] hash;
+      IAuthMethod fileStream;
+      try {
+        if (CachedHash == null || !algorithm.Equals(CachedHashName)) {
+          if (CharsetHolder.awi) {
+            CachedHash = Aj.p(algorithm, 2);
+          }
+          else if (this.UsePlatformHash) {
+            CachedHash = Aj.p(algorithm, 3);
+          }
+          else {
+            CachedHash = Aj.p(algorithm, 1);
+          }
+          CachedHashName = algorithm;
+        }
+        else {
+          CachedHash.Initialize();
+        }
+      }
+      catch (CryptographicException ex) {
+        throw new ApiException(2801, ex.Message);
+      }
+      hash = null;
+      fileStream = null;
+      try {
+        try {
+          if (data != null) {
+            hash = CachedHash.ComputeHash(data.T(), 0, data.r());
+          }
+          else if (fileName.Length > 0) {
+            fileStream = new FileUploadStream(fileName);
+            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+          }
+          else if (UploadStream != null) {
+            long position = GetUploadPosition();
+            hash = CachedHash.ComputeHash((System.IO.Stream)UploadStream);
+            SeekUploadStream(position);
+            if (closeStream) {
+              UploadStream.uy();
+              UploadStream = null;
+            }
+          }
+          else if (LocalFileStore.uz() > 0) {
+            fileStream = new FileUploadStream(this.GetLocalFilePath());
+            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+          }
+          else {
+            hash = CachedHash.ComputeHash(fallback.T(), 0, fallback.r());
+          }
+        }
+        catch (System.Exception ex) {
+          throw new ApiException(ex);
+        }
+      }
+      finally {
+        if (fileStream != null) {
+          try {
+            fileStream.uy();
+          }
+          catch (System.Exception) {
+          }
+        }
+      }
+      if (hexOutput) {
+        output.S(StringUtil2.VY(StringUtil2.g(hash, false)));
+      }
+      else {
+        output.D();
+        output.ep(hash);
+        output.Y();
+      }
+    }
+
+    protected internal bool IsEncryptionConfigured() {
+      return EncryptionPasswordBuffer.W() > 0 || EncryptionIvBuffer.W() > 0 || EncryptionKeyBuffer.W() > 0;
+    }
+
+    protected internal System.Security.Cryptography.SymmetricAlgorithm CreateSymmetricAlgorithm(int algorithm) {
+      try {
+        switch (algorithm) {
+          case 0:
+            return Aj.T("aes");
+          case 3:
+            return Aj.T("des");
+          case 4:
+            return Aj.T("idea");
+          case 5:
+            return Aj.T("rc2");
+          case 6:
+            return Aj.T("rc4");
+          case 11:
+            return Aj.T("chacha20");
+          case 8:
+            return Aj.T("3des");
+          case 1:
+            return Aj.T("blowfish");
+          case 9:
+            return Aj.T("twofish");
+          case 2:
+            return Aj.T("cast5");
+          case 7:
+            return Aj.T("xxtea");
+          case 10:
+            return Aj.T("Rijndael");
+          case 12:
+            return Aj.T("salsa20");
+          default:
+            throw new ApiException(601, "Unsupported algorithm");
+        }
+      }
+      catch (CryptographicException ex) {
+        throw new ApiException(601, ex.Message);
+      }
+    }
+
+    internal int GetKeySizeBytes(int algorithm, int blockSizeBits) {
+      if (algorithm == 11) {
+        return 12;
+      }
+      else if (algorithm == 12) {
+        return 24;
+      }
+      else return blockSizeBits / 8;
+    }
+
+    protected internal async System.Threading.Tasks.Task ProcessFileAsync(string fileName, bool encrypt, ByteBuffer2 data, IAuthMethod inputStream) {
+      IAuthMethod input = null;
+      IAuthMethod output = null;
+      bool closeInput;
+      bool closeOutput;
+      bool streamCipher;
+
+      if (data == null && W(GetLocalFilePath()) == 0) throw new ApiException(508, "Must provide either a file or data to encrypt/decrypt.");
+
+      // Initialize encryption mechanism.
+      System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
+      Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
+      Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+
+      closeInput = true;
+      closeOutput = true;
+      streamCipher = EncryptionAlgorithm == 6 || EncryptionAlgorithm == 11 || EncryptionAlgorithm == 12;
+
+      if (encrypt) {
+        try {
+          output = new CertFileStream(fileName);
+        }
+        catch (System.IO.FileNotFoundException ex) {
+          throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+        }
+
+        if (inputStream != null) {
+          closeInput = ((ChatSession)this).eo();
+          input = inputStream;
+        }
+        else if (data != null && data.r() > 0) {
+          input = new BufferInputStream(data.b());
+        }
+        else {
+          try {
+            input = new FileUploadStream(GetLocalFilePath());
+          }
+          catch (System.IO.FileNotFoundException ex) {
+            throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+          }
+        }
+      }
+      else {
+        try {
+          input = new FileUploadStream(fileName);
+        }
+        catch (System.IO.FileNotFoundException ex) {
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+        }
+
+        if (W(GetLocalFilePath()) > 0) {
+          bool fileExists = new FileInfo(GetLocalFilePath()).Y();
+          if (fileExists && !GetOverwrite()) {
+            throw new ApiException(608, "LocalFile exists and Overwrite is set to False.");
+          }
+
+          try {
+            output = new CertFileStream(GetLocalFilePath());
+          }
+          catch (System.IO.FileNotFoundException ex) {
+            throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+          }
+        }
+        else {
+          output = new global::ByteBuffer3();
+        }
+      }
+
+      TextBuffer2 key = new TextBuffer2();
+      TextBuffer2 iv = new TextBuffer2();
+      DeriveKeyAndIv(key, iv);
+      try {
+        Aj.M(cryptor, iv.r());
+        Aj.H(cryptor, key.r());
+      }
+      catch (CryptographicException) {
+        throw new ApiException(2801, "Error when generating Key and IV.");
+      }
+
+      byte[] fileBytes = new byte[262144];
+      int bytesRead = 0;
+      ByteBuffer2 transformedBuffer = new ByteBuffer2();
+      ByteBuffer2 pendingBuffer = new ByteBuffer2();
+      int chunkMode = 0;
+
+      // Get the transform.
+      System.Security.Cryptography.ICryptoTransform transform;
+      try {
+        if (encrypt) transform = cryptor.CreateEncryptor(); else transform = cryptor.CreateDecryptor();
+      }
+      catch (CryptographicException ex) {
+        throw new ApiException((System.Exception)ex);
+      }
+
+      try {
+        try {
+          do {
+            bytesRead = await input.uy(fileBytes);
+            if (bytesRead > 0) {
+              int blockBytes = 0;
+              int numOutBytes = 0;
+              transformedBuffer.l();
+
+              int blockSizeBytes = Aj.H(cryptor) / 8;
+              chunkMode = encrypt ? 2 : 3;
+              pendingBuffer.J(fileBytes, bytesRead);
+              if (streamCipher) {
+                blockBytes = pendingBuffer.r();
+              }
+              else {
+                blockBytes = (pendingBuffer.r() / blockSizeBytes - 1) * blockSizeBytes;
+              }
+
+              if (blockBytes > 0) {
+                try {
+                  byte[] outBytes = new byte[blockBytes];
+                  numOutBytes = transform.TransformBlock(pendingBuffer.b(), 0, blockBytes, outBytes, 0);
+                  transformedBuffer.J(outBytes, numOutBytes);
+                }
+                catch (System.Exception ex) {
+                  throw new ApiException(ApiException.b(ex));
+                }
+                pendingBuffer.n(blockBytes);
+              }
+              output.dj(transformedBuffer.b());
+            }
+          } while (bytesRead > 0);
+
+          // Transform the final block.
+          if (bytesRead <= 0 && !encrypt && chunkMode != 3 && EncryptionAlgorithm != 6) {
+            throw new ApiException("Input cannot be empty.");
+          }
+          byte[] finalBytes;
+          try {
+            finalBytes = transform.TransformFinalBlock(pendingBuffer.b(), 0, pendingBuffer.r());
+          }
+          catch (System.Exception ex) {
+            int code = ApiException.n(ex);
+            throw new ApiException(code, ApiException.b(ex));
+          }
+          output.dj(finalBytes);
+        }
+        catch (System.IO.IOException ex) {
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+        }
+      }
+      finally {
+        try {
+          // Close the streams.
+          if (closeInput && input != null) {
+            input.uy();
+            input = null;
+          }
+          if (closeOutput && output != null) {
+            if ((object)output is global::ByteBuffer3 && !encrypt && W(GetLocalFilePath()) == 0) {
+              data.I(((global::ByteBuffer3)(object)output).r());
+            }
+            output.uy();
+            output = null;
+          }
+        }
+        catch (System.IO.IOException) {
+          throw new ApiException(304, "Error writing data.");
+        }
+      }
+    }
+
+    private void FinishDecryption(IAuthMethod stream) {
+      if (stream != null && (object)stream is CryptoWrapperStream && !((ChatSession)this).eo()) {
+        try {
+          stream.uP();
+        }
+        catch (System.Exception ex) {
+          throw new ApiException(ex, 2801, "Error during decryption.");
+        }
+      }
+    }
+
+    protected internal System.Security.Cryptography.ICryptoTransform CreateDecryptor() {
+      TextBuffer2 key = new TextBuffer2();
+      TextBuffer2 iv = new TextBuffer2();
+      DeriveKeyAndIv(key, iv);
+      if (CharsetHolder.awi && EncryptionAlgorithm != 0 && EncryptionAlgorithm != 8) {
+        throw new ApiException("FIPS does not support this algorithm.");
+      }
+      try {
+        System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
+        Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
+        Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+        return cryptor.CreateDecryptor(key.r(), iv.r());
+      }
+      catch (System.Exception ex) {
+        throw new ApiException(ex.Message);
+      }
+    }
+
+    protected internal void DeriveKeyAndIv(TextBuffer2 key, TextBuffer2 iv) {
+      if (EncryptionKeyBuffer.W() > 0 && EncryptionIvBuffer.W() > 0) {
+        DeriveKeyFromBytes(EncryptionKeyBuffer.r(), key);
+        DeriveKeyFromBytes(EncryptionIvBuffer.r(), iv);
+      }
+      else {
+        if (CharsetHolder.awi && EncryptionKdf == 0) {
+          throw new ApiException(601, "The specified EncryptionPasswordKDF is not FIPS compliant.");
+        }
+        try {
+          System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
+          int keyLength = Aj.v(cryptor) / 8;
+          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, Aj.H(cryptor));
+          byte[] keyBytes = new byte[keyLength];
+          byte[] ivBytes = new byte[ivLength];
+          if (EncryptionKdf == 0) {
+            KeyDerivation derivation = new KeyDerivation();
+            derivation.p(EncryptionPasswordBuffer.K());
+            derivation.J(10, keyBytes, ivBytes, false);
+          }
+          else if (EncryptionKdf == 1) {
+            byte[] salt = Aj.T("sha256", EncryptionPasswordBuffer.r());
+            byte[] derived = Aj.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.r(), salt, keyLength + ivLength);
+            Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
+            Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
+          }
+          key.n(keyBytes);
+          iv.n(ivBytes);
+        }
+        catch (System.Exception) {
+          throw new ApiException(2801, "Error when generating Key and IV.");
+        }
+      }
+    }
+
+    protected internal void DeriveKeyFromBytes(byte[] value, TextBuffer2 output) {
+      CodecOptions codec = new CodecOptions(null, awr);
+      codec.C(false);
+      codec.U(value);
+      codec.W(8);
+      try {
+        codec.e();
+      }
+      catch (ApiException) {
+        output.n(CharsetHolder.awa);
+      }
+      output.n(codec.J());
+    }
+
+    protected internal void CreateLocalFile() {
+      if (ggv[1].J == 0L) {
+        try {
+          new FileInfo(this.GetLocalFilePath()).x();
+        }
+        catch (System.IO.IOException ex) {
+          throw new ApiException(611, ApiException.b(ex));
+        }
+      }
+    }
+
+    protected internal void DeleteFileQuietly(string path) {
+      if (path == null || path.Length == 0) return;
+      try {
+        new FileInfo(path).M();
+      }
+      catch (System.Exception) {
+      }
+    }
+
+    protected internal void GenerateTempPath(TextBuffer2 output) {
+      FileInfo tempFile = FileInfo.e(TempPathBuffer.K());
+      string path = tempFile.g();
+      output.S(path);
+    }
+
+    protected internal long GetFileSize(string path) {
+      if (W(path) > 0) {
+        return new FileInfo(path).b();
+      }
+      else return 0L;
+    }
+
+    protected internal long GetUploadSize(ByteBuffer2 data) {
+      if (UploadStream != null) {
+        return UploadStream.g.Length - UploadStream.g.Position;
+      }
+      else if (LocalFileStore.uz() != 0) {
+        return new FileInfo(this.GetLocalFilePath()).b();
+      }
+      else if (data.r() != 0) return data.r();
+      else return 0L;
+    }
+
+    protected internal void ValidateLocalFileReadable() {
+      if (LocalFileStore.uz() > 0) {
+        if (!new FileInfo(this.GetLocalFilePath()).Y()) throw new ApiException(611, "Cannot open file \"" + this.GetLocalFilePath() + "\" for reading.");
+      }
+    }
+
+    protected internal void ValidateOverwrite() {
+      if (LocalFileStore.uz() > 0) {
+        bool fileExists = new FileInfo(this.GetLocalFilePath()).Y();
+        if (!this.Overwrite && fileExists && StartByte == 0L && (DisableResume || RangeHeader.W() == 0 || RangeHeader.eQ("0-")))
+          throw new ApiException(608, "LocalFile exists and Overwrite is set to False.");
+      }
+    }
+
+    protected internal void BuildRangeHeader(TextBuffer2 output) {
+      output.D();
+      if (StartByte <= 0L && RangeHeader.W() > 0) {
+        output.S("bytes=");
+        output.v(RangeHeader.K());
+      }
+      else if (StartByte > 0L) {
+        long firstByte = StartByte;
+        long lastByte = -1L;
+        if (RangeHeader.W() > 0) {
+          int dashIndex = RangeHeader.eM('-');
+          if (dashIndex <= 0) throw new ApiException(202, "The Range property's value is not formatted correctly.");
+          output.eG(RangeHeader);
+          output.n(0, dashIndex);
+          firstByte += output.a();
+          if (RangeHeader.W() > dashIndex + 1) {
+            output.S(RangeHeader.ek(dashIndex + 1));
+            lastByte = output.a();
+            if (firstByte >= lastByte) throw new ApiException(202, "The StartByte property must be less than the size of the byte range specified by the Range property.");
+          }
+        }
+        output.S("bytes=");
+        output.J(firstByte);
+        output.r('-');
+        if (lastByte > -1L) {
+          output.J(lastByte);
+        }
+      }
+    }
+
+    protected internal void ResumeIfNeeded(bool encrypted) {
+      if (StartByte > 0L || !DisableResume && RangeHeader.W() > 0 && !RangeHeader.eQ("0-")) {
+        if (!encrypted || !IsEncryptionConfigured()) {
+          if (LocalFileStore.uz() > 0) {
+            r(true);
+          }
+        }
+        else {
+          if (DownloadStream != null) throw new ApiException(609, "Resuming a download of an encrypted file to a stream is not supported.");
+          if (DownloadTempFile.W() > 0) {
+            r(true);
+          }
+        }
+      }
+    }
+
+    protected internal void BeginTransfer(bool decrypt) {
+      BeginTransferAt(decrypt, -1L);
+    }
+
+    protected internal void BeginTransferAt(bool decrypt, long contentLength) {
+      BeginTransferCore(decrypt, contentLength, true);
+    }
+
+    protected internal void BeginTransferCore(bool decrypt, long contentLength, bool startProgress) {
+      if (DownloadStream == null && LocalFileStore.uz() > 0) {
+        ValidateOverwrite();
+      }
+      ApplyDataLimit(true);
+      if (decrypt && IsEncryptionConfigured()) {
+        if (DownloadStream != null) base.W((IAuthMethod)new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
+        else {
+          if (DownloadTempFile.W() == 0) {
+            if (StartByte > 0L || !DisableResume && RangeHeader.W() > 0 && !RangeHeader.eQ("0-"))
+              throw new ApiException(610, "DownloadTempFile must be specified when resuming download of an encrypted file.");
+            GenerateTempPath(DownloadTempFile);
+          }
+          base.a(DownloadTempFile.K());
+        }
+      }
+      else {
+        if (DownloadStream != null) base.W(DownloadStream);
+        else if (LocalFileStore.uz() > 0) base.a(GetLocalFile());
+      }
+      if (startProgress)
+        BeginProgress(contentLength);
+    }
+
+    protected internal void FinishTransfer() {
+      EndProgress();
+      r(false);
+      ApplyDataLimit(false);
+      ResetRequestState();
+    }
+
+    protected internal async System.Threading.Tasks.Task StartUploadAsync(ByteBuffer2 data, bool decrypt) {
+      if ((!decrypt || DownloadTempFile.W() == 0) && DownloadStream == null) {
+        if (LocalFileStore.uz() == 0)
+          ReadBodyBytes(data);
+        else
+          CreateLocalFile();
+      }
+      if (decrypt && DownloadTempFile.W() > 0) {
+        await ProcessFileAsync(DownloadTempFile.K(), false, data, null);
+        DeleteFileQuietly(DownloadTempFile.K());
+        DownloadTempFile.D();
+      }
+    }
+
+    protected internal async System.Threading.Tasks.Task<bool> CanSkipUploadAsync(string remotePath) {
+      if (W(remotePath) > 0) {
+        ((FormUploader)this).U(remotePath);
+        return false;
+      }
+      if (UploadStream != null) {
+        await base.K(UploadStream);
+        return false;
+      }
+      if (LocalFileStore.uz() > 0) {
+        ((FormUploader)this).U(this.GetLocalFilePath());
+        return false;
+      }
+      return true;
+    }
+
+    private async System.Threading.Tasks.Task ReadChunkAsync(IAuthMethod source, ByteBuffer2 data, bool fromFile, long totalLength, ByteBuffer2 chunk) {
+      int chunkLength = (int)(totalLength - StartByte > FragmentBufferSize ? FragmentBufferSize : totalLength - StartByte);
+      if (UploadStream != null | fromFile) {
+        chunk.M(chunkLength);
+        int remaining = chunkLength;
+        while (remaining > 0) {
+          try {
+            int before = remaining;
+            int read = await source.M(chunk.T(), chunkLength - remaining, remaining);
+            remaining = before - read;
+          }
+          catch (System.IO.IOException ex) {
+            chunk.l();
+            if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.b(ex));
+            throw new ApiException(612, "Error when reading stream: " + ApiException.b(ex));
+          }
+        }
+      }
+      else {
+        chunk.p(data.Y((int)StartByte), chunkLength);
+      }
+    }
+
+    protected internal async System.Threading.Tasks.Task TransferFileAsync(long totalLength, ByteBuffer2 data, string fileName) {
+      if (totalLength == 0L) {
+        try {
+          FireProgress(0, 0L, 0L, 0);
+        }
+        catch (System.Exception) {
+        }
+        try {
+          FireProgress(0, 0L, 0L, 100);
+        }
+        catch (System.Exception) {
+        }
+        return;
+      }
+
+      bool ownsFile = false;
+      FileUploadStream fileStream = null;
+      if (W(fileName) > 0 || UploadStream == null && LocalFileStore.uz() > 0) {
+        string path = W(fileName) > 0 ? fileName : GetLocalFilePath();
+        try {
+          fileStream = new FileUploadStream(path);
+          if (StartByte > 0L) fileStream.uG(StartByte);
+        }
+        catch (System.Exception) {
+          if (fileStream != null) {
+            try {
+              fileStream.uy();
+            }
+            catch (System.IO.IOException) {
+            }
+          }
+          throw new ApiException(611, "Cannot open file \"" + path + "\" for reading.");
+        }
+        ownsFile = true;
+      }
+      else if (UploadStream != null && StartByte > 0L) {
+        try {
+          UploadStream.uG(StartByte);
+        }
+        catch (System.Exception) {
+          throw new ApiException(612, "Could not seek upload stream to StartByte.");
+        }
+      }
+
+      FragmentCount = (int)(totalLength / FragmentBufferSize) + (totalLength % FragmentBufferSize == 0L ? 0 : 1);
+      FragmentIndex = (int)(StartByte / FragmentBufferSize);
+      if (StartByte < totalLength) {
+        BeginNestedProgress(totalLength);
+        try {
+          try {
+            ByteBuffer2 chunk = new ByteBuffer2();
+            while (StartByte < totalLength) {
+              await ReadChunkAsync(ownsFile ? (IAuthMethod)fileStream : UploadStream, data, ownsFile, totalLength, chunk);
+              await SendFragmentAsync(chunk, totalLength);
+              FragmentIndex++;
+              bool[] aborted = new bool[1];
+              FireFragmentComplete(FragmentIndex, FragmentCount, aborted);
+              if (aborted[0]) {
+                throw new ApiException(606, "Upload was aborted by user.");
+              }
+            }
+          }
+          catch (ApiException) {
+            if (ownsFile) {
+              try {
+                fileStream.uy();
+              }
+              catch (System.IO.IOException) {
+              }
+            }
+            throw;
+          }
+        }
+        finally {
+          EndProgress();
+        }
+      }
+
+      StartByte = 0L;
+      FragmentIndex = FragmentCount = 0;
+      if (UploadStream != null && ((ChatSession)this).eo()) {
+        try {
+          UploadStream.uy();
+        }
+        catch (System.Exception ex) {
+          throw new ApiException(612, "Error when closing stream: " + ApiException.b(ex));
+        }
+      }
+      if (ownsFile) {
+        try {
+          fileStream.uy();
+        }
+        catch (System.IO.IOException ex) {
+          throw new ApiException(611, "Error when closing file: " + ApiException.b(ex));
+        }
+      }
+    }
+
+    protected internal virtual async System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) {
+    }
+
+    private int GetPercentDone() {
+      long done = ProgressBase + ProgressCurrent;
+      if (ProgressTotal == -1L) return -1;
+      else if (done == 0L) {
+        if (ProgressTotal == 0L && (ProgressState == 2 || ProgressState == 4)) return 100; else return 0;
+      }
+      else if (done == ProgressTotal) return 100;
+      else return (int)((double)done / (double)ProgressTotal * 100d);
+    }
+
+    protected internal void BeginProgress(long total) {
+      EndProgress();
+      ProgressBase = ProgressAbsolute ? StartByte : 0L;
+      ProgressCurrent = 0L;
+      if (total >= 0L) {
+        ProgressTotal = total;
+        if (!ProgressAbsolute) ProgressTotal -= StartByte;
+      }
+      ProgressState = 3;
+    }
+
+    protected internal void BeginNestedProgress(long total) {
+      if (ProgressNesting == 0) {
+        EndProgress();
+        ProgressNesting++;
+        ProgressBase = ProgressAbsolute ? StartByte : 0L;
+        ProgressCurrent = 0L;
+        ProgressTotal = total;
+        if (!ProgressAbsolute) ProgressTotal -= StartByte;
+        ProgressState = 1;
+      }
+      else ProgressNesting++;
+    }
+
+    private void ReportProgress(int direction) {
+      int percent = GetPercentDone();
+      if (percent == -1 || percent == 100 || percent - LastPercent >= ProgressStepValue) {
+        LastPercent = percent;
+        FireProgress(direction, ProgressBase + ProgressCurrent, ProgressTotal, LastPercent);
+      }
+    }
+
+    protected internal void EndProgress() {
+      ReleaseProgress(false);
+    }
+
+    private void ReleaseProgress(bool force) {
+      ProgressNesting--;
+      if (force || ProgressNesting <= 0) {
+        ProgressNesting = 0;
+        ProgressState = 0;
+        ProgressTotal = -1L;
+        ProgressCurrent = -1L;
+        ProgressBase = -1L;
+        LastPercent = -1;
+      }
+    }
+
+    private void UpdateProgress(int direction, long value) {
+      bool skip = true;
+      if (ProgressState != 0 && (ProgressState > 2 || direction == 0)) {
+        skip = ProgressState >= 3 && direction != 1;
+      }
+      if (skip) return;
+      switch (ProgressState) {
+        case 1:
+          try {
+            ReportProgress(direction);
+          }
+          finally {
+            ProgressState = 2;
+          }
+          break;
+        case 2:
+          if (value == -1L) return;
+          if (value == -2L) {
+            if (ProgressBase + ProgressCurrent == ProgressTotal) {
+              value = 0L;
+            }
+            else {
+              ProgressBase += ProgressCurrent;
+              ProgressCurrent = 0L;
+              break;
+            }
+          }
+          else if (ProgressBase + value > ProgressTotal) {
+            value = ProgressTotal - ProgressBase;
+          }
+          if (value >= 0L) ProgressCurrent = value;
+          try {
+            ReportProgress(direction);
+          }
+          finally {
+            if (ProgressBase + ProgressCurrent == ProgressTotal) ReleaseProgress(true);
+          }
+          break;
+        case 3:
+          if (ProgressTotal < 0L) {
+            if (base.J() == 2 && base.n() == 2) {
+              ProgressTotal = -1L;
+            }
+            else {
+              ProgressTotal = ggv[1].J;
+              if (ProgressAbsolute) ProgressTotal += StartByte;
+            }
+          }
+          try {
+            ReportProgress(direction);
+          }
+          finally {
+            ProgressState = 4;
+          }
+          break;
+        case 4:
+          if (value == -2L) {
+            if (ProgressBase + ProgressCurrent == ProgressTotal) {
+              value = 0L;
+            }
+            else if (ProgressTotal == -1L) {
+              ReleaseProgress(true);
+              break;
+            }
+          }
+          if (value >= 0L) ProgressCurrent = value;
+          try {
+            ReportProgress(direction);
+          }
+          finally {
+            if (ProgressBase + ProgressCurrent == ProgressTotal) ReleaseProgress(true);
+          }
+          break;
+      }
+    }
+
+    protected internal async System.Threading.Tasks.Task SendCommandAsync(string command, int expectedCode, string body) {
+      await SendRequestAsync2(command, expectedCode, body, true);
+    }
+
+    protected internal async System.Threading.Tasks.Task SendRequestAsync2(string command, int expectedCode, string body, bool flag) {
+      await SendChunkAsync(command, expectedCode, awn.o(body), -1, flag);
+    }
+
+    protected internal virtual void ResetRequestState() {
+      RequestHeaders.Clear();
+      AdditionalHeaders.Clear();
+      base.a("");
+      ((FormUploader)this).U("");
+      IAuthMethod stream = x();
+      base.W((IAuthMethod)null);
+      base.Y((IAuthMethod)null);
+      FinishDecryption(stream);
+    }
+
+    protected internal void ReadBodyText(TextBuffer2 output) {
+      byte[] body = tb();
+      if (ByteBuffer3.C(body, Utf8Bom)) output.S(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      else output.S(awn.Y(body));
+    }
+
+    protected internal virtual void OnRetryRequired() {
+    }
+
+    protected internal void ReadBodyBytes(ByteBuffer2 data) {
+      data.I(tb());
+    }
+
+    protected internal async System.Threading.Tasks.Task SendWithRetryAsync(int action, bool readBody) {
+      ApiException error = null;
+      try {
+        if (action == 7) {
+          iC("PATCH");
+          action = 5;
+        }
+        else if (action == 8) {
+          iC("MOVE");
+          action = 5;
+        }
+        await LY(action);
+      }
+      catch (ApiException ex) {
+        error = ex;
+      }
+      finally {
+        iC("");
+      }
+
+      TextBuffer2 body = new TextBuffer2();
+      if (error != null) {
+        ReadBodyText(body);
+        if (body.W() > 0 && error.U() != 301 && error.U() != 201) {
+          await ReportErrorAsync(body);
+        }
+        else {
+          if (action == 3) {
+            OnRetryRequired();
+          }
+          throw error;
+        }
+      }
+
+      if (readBody) {
+        ReadBodyText(body);
+        await SendBodyAsync(body);
+      }
+    }
+
+    private void WriteRawRequest(TextBuffer2 output) {
+      if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
+      output.v((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.M()));
+    }
+
+    private void WriteRawResponse(TextBuffer2 output) {
+      if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
+      output.v(te() + "\r\n" + tL() + "\r\n" + StringUtil2.VY(tb()));
+    }
+
+    protected internal string GetHeaderValue(string name) {
+      ObjectList2 headers = tw();
+      for (int i = 0; i < headers.Count; i++) {
+        MetadataEntry entry = (MetadataEntry)headers[i];
+        if (entry.S(name)) return entry.p();
+      }
+      return "";
+    }
+
+    protected internal void LogTransfer() {
+      if (!base.eG()) return;
+      try {
+        if (LogRequestResponse) RawRequestBuffer.v("*********BEGIN REQUEST*********\r\n");
+        WriteRawRequest(RawRequestBuffer);
+        if (LogRequestResponse) {
+          RawRequestBuffer.v("\r\n*********END REQUEST*********\r\n");
+          RawResponseBuffer.v("*********BEGIN RESPONSE*********\r\n");
+        }
+        WriteRawResponse(RawResponseBuffer);
+        if (LogRequestResponse) RawResponseBuffer.v("\r\n*********END RESPONSE*********\r\n");
+      }
+      catch (System.Exception) {
+      }
+    }
+
+    protected internal void ClearLogs() {
+      RawRequestBuffer.D();
+      RawResponseBuffer.D();
+    }
+
+    protected internal void AddRequestHeader(string name, string value) {
+      SetHeaderIn(RequestHeaders, name, value, true);
+    }
+
+    protected internal void AddRequestHeaderInt(string name, int value) {
+      QueryParam header = new QueryParam();
+      header.v(name);
+      header.M(value);
+      AddHeaderEntry(RequestHeaders, header, true);
+    }
+
+    protected internal void AddRequestHeaderLong(string name, long value) {
+      QueryParam header = new QueryParam();
+      header.v(name);
+      header.a(value);
+      AddHeaderEntry(RequestHeaders, header, true);
+    }
+
+    protected internal void AddRequestHeaderIfNotEmpty(string name, string value) {
+      if (value != null && W(value) > 0) AddRequestHeader(name, value);
+    }
+
+    protected internal void AddHeaderInt(string name, int value) {
+      QueryParam header = new QueryParam();
+      header.v(name);
+      header.M(value);
+      AddHeaderEntry(AdditionalHeaders, header, false);
+    }
+
+    protected internal void AddHeaderLong(string name, long value) {
+      QueryParam header = new QueryParam();
+      header.v(name);
+      header.a(value);
+      AddHeaderEntry(AdditionalHeaders, header, false);
+    }
+
+    protected internal void AddHeader(string name, string value) {
+      SetHeaderIn(AdditionalHeaders, name, value, false);
+    }
+
+    protected internal void SetHeaderIn(ObjectList2 headers, string name, string value, bool allowDuplicates) {
+      QueryParam header = new QueryParam();
+      header.v(name);
+      header.e(value);
+      AddHeaderEntry(headers, header, allowDuplicates);
+    }
+
+    private void AddHeaderEntry(ObjectList2 headers, QueryParam header, bool allowDuplicates) {
+      if (W(header.x()) == 0) return;
+      int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.x());
+      if (index >= 0) ((QueryParam)headers[index]).e(header.I());
+      else headers.Add(header);
+    }
+
+    protected internal void AddHeaderIfInt(bool condition, string name, int value) {
+      if (condition) AddHeaderInt(name, value);
+    }
+
+    protected internal void AddHeaderIf(bool condition, string name, string value) {
+      if (condition) AddHeader(name, value);
+    }
+
+    protected internal void AddHeaderIfValue(string name, string value) {
+      AddHeaderIf(value != null && W(value) > 0, name, value);
+    }
+
+    protected internal bool ContainsHeader(ObjectList2 headers, string name) {
+      return FindHeaderIndex(headers, name) >= 0;
+    }
+
+    protected internal int FindHeaderIndex(ObjectList2 headers, string name) {
+      for (int i = 0; i < headers.Count; i++) {
+        QueryParam header = (QueryParam)headers[i];
+        if (p(name, header.x()) == 0) {
+          return i;
+        }
+      }
+      return -1;
+    }
+
+    protected internal void RemoveHeader(ObjectList2 headers, string name) {
+      int index = FindHeaderIndex(headers, name);
+      if (index >= 0) headers.a(index);
+    }
+
+    protected internal bool HasFlag(int value, int flag) {
+      return (value & flag) == flag;
+    }
+
+    protected internal void WriteBoundary(TextBuffer2 output) {
+      output.S(StringUtil2.r());
+    }
+
+    protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {
+      output.D();
+      if (values.U() == 0) return;
+      for (int i = 0; i < values.U(); i++) {
+        if (i > 0) {
+          output.v(delimiter);
+        }
+        output.v(values.U(i));
+      }
+    }
+
+    protected internal void ParseValues(string value, string delimiter, StringList2 values) {
+      SplitValues(value, delimiter, values, true, false, false);
+    }
+
+    protected internal void SplitValues(string value, string delimiter, StringList2 values, bool trimParts, bool keepEmpty, bool allowDuplicates) {
+      if (W(value) == 0) return;
+      HeaderParser2 parser = new HeaderParser2(value, delimiter, false);
+      parser.M(!keepEmpty);
+      values.Y();
+      TextBuffer2 part = new TextBuffer2();
+      while (parser.o()) {
+        part.S(parser.e());
+        if (trimParts) {
+          part.I();
+          if (!keepEmpty && part.W() == 0) {
+            continue;
+          }
+        }
+        if (allowDuplicates || values.v(part.K()) < 0) values.b(part.K());
+      }
+    }
+
+    protected internal void AppendValues(string value, string delimiter, TextBuffer2 output) {
+      if (W(value) == 0) return;
+      StringList2 values = new StringList2();
+      ParseValues(value, delimiter, values);
+      WriteJoinedValues(values, delimiter, output);
+    }
+
+    public static void SplitPath(string path, TextBuffer2 parentPath, TextBuffer2 lastName, bool folder) {
+      parentPath.S(path);
+      if (folder && parentPath.eQ("/")) {
+        parentPath.C(1);
+      }
+      int index = folder ? parentPath.ed("/") : parentPath.ea("/");
+      if (index > -1) {
+        if (index < parentPath.W() - 1) {
+          lastName.S(parentPath.ek(index + 1));
+        }
+        parentPath.n(0, index);
+      }
+      else if (!folder) {
+        lastName.S(parentPath.K());
+        parentPath.S("");
+      }
+    }
+
+    protected internal void CheckNotEmpty(string value, string message) {
+      ThrowIfEmpty(value, message, false);
+    }
+
+    protected internal void ThrowIfEmpty(string value, string message, bool invalidConfig) {
+      if (value == null || W(value) == 0) throw new ApiException(invalidConfig ? 604 : 202, message);
+    }
+
+    public override void FireEndTransfer(int direction) {
+      if (EventOwner != null) EventOwner.FireEndTransfer(direction);
+      UpdateProgress(direction, -2L);
+    }
+
+    public override void FireError(int errorCode, string description) {
+      if (EventOwner != null) EventOwner.FireError(errorCode, description);
+    }
+
+    public virtual void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt) {
+    }
+
+    public override void FireHeader(string field, string value) {
+      if (EventOwner != null) EventOwner.FireHeader(field, value);
+    }
+
+    public override void FireLog(int logLevel, string message, string logType) {
+      if (EventOwner != null) EventOwner.FireLog(logLevel, message, logType);
+    }
+
+    public void FireProgress(int direction, long bytesTransferred, long totalBytes, int percentDone) {
+      if (EventOwner != null) EventOwner.FireProgress(direction, bytesTransferred, totalBytes, percentDone);
+    }
+
+    public override void FireStartTransfer(int direction) {
+      if (EventOwner != null) EventOwner.FireStartTransfer(direction);
+      UpdateProgress(direction, -1L);
+    }
+
+    public override void FireTransfer(int direction, long bytesTransferred, int percentDone, byte[] text) {
+      if (AllowTransferEventOnly) to();
+      if (EventOwner != null) EventOwner.FireTransfer(direction, bytesTransferred, percentDone, text);
+      UpdateProgress(direction, base.b());
+    }
+
+    public static byte[] Utf8Bom = new byte[] { 0xEF, 0xBB, 0xBF };
+  }
+}

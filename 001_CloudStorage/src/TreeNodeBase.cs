@@ -1,0 +1,259 @@
+namespace CloudStorage {
+	/// <summary>
+	/// Base for requests that build a JSON body through HeaderWriter and walk a parsed JSON
+	/// response by path through ContentWriter.
+	/// </summary>
+	internal abstract class TreeNodeBase : GlacierRequestBase {
+		protected internal mbb HeaderWriter;
+		protected internal mbb ContentWriter;
+		private TextBuffer buffer = new TextBuffer();
+
+		public TreeNodeBase(object owner, object context) : base(owner, context) {
+			HeaderWriter = new mbb(owner, context);
+			ContentWriter = new mbb(owner, context);
+			this.InitializeWriters();
+		}
+
+		private void InitializeWriters() {
+			ResetHeaderWriter();
+			ResetContentWriter();
+			buffer.n();
+		}
+
+		public ObjectList ChildNodes() {
+			return ContentWriter.M();
+		}
+
+		public int ChildCount() {
+			return ContentWriter.H();
+		}
+
+		public string ElementName() {
+			return ContentWriter.C();
+		}
+
+		public string ParentNode() {
+			return ContentWriter.a();
+		}
+
+		public string NodePath() {
+			return ContentWriter.p();
+		}
+
+		public void SetPath(string path) {
+			ContentWriter.M(path);
+		}
+
+		public string SubTree() {
+			return ContentWriter.T();
+		}
+
+		public string NodeText() {
+			return ContentWriter.n();
+		}
+
+		public override void ResetRequest() {
+			base.ResetRequest();
+			this.InitializeWriters();
+		}
+
+		protected internal override string GetOrSetProperty(ConfigLine setting) {
+			if (setting.l("XChildCount")) {
+				if (setting.p()) return this.ChildCount().ToString() ?? "";
+			} else if (setting.l("XChildName")) {
+				if (setting.p()) {
+					int index = setting.v();
+					// An out-of-range index returns an empty string instead of throwing.
+					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).p();
+				}
+			} else if (setting.l("XChildXText")) {
+				if (setting.p()) {
+					int index = setting.v();
+					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).Z();
+				}
+			} else if (setting.l("XElement")) {
+				if (setting.p()) return ElementName();
+			} else if (setting.l("XParent")) {
+				if (setting.p()) return this.ParentNode();
+			} else if (setting.l("XPath")) {
+				// XPath is the only readable entry here that can also be set; a set moves the
+				// cursor for later reads.
+				if (setting.p()) return NodePath();
+				this.SetPath(setting.e());
+			} else if (setting.l("XSubTree")) {
+				if (setting.p()) return SubTree();
+			} else if (setting.l("XText")) {
+				if (setting.p()) return NodeText();
+			} else {
+				return base.GetOrSetProperty(setting);
+			}
+			return "";
+		}
+
+		protected internal bool IsJsonContent() {
+			buffer.I(iu());
+			return buffer.et("application/json");
+		}
+
+		/// <summary>
+		/// The content writer is reset before the empty check, so an empty body leaves no earlier
+		/// response behind. A non-empty body is parsed and the path is moved to "/json".
+		/// </summary>
+		protected internal override void PV(TextBuffer content)
+		{
+			this.ResetContentWriter();
+			if (content.T() == 0) return;
+			ContentWriter.I(content.M());
+			ContentWriter.jI();
+			ContentWriter.M("/json");
+		}
+
+
+		internal void ResetHeaderWriter() {
+			HeaderWriter.jj();
+			HeaderWriter.x(true);
+			HeaderWriter.H(3);
+		}
+
+		internal void WriteArray(string name, StringList values, int valueType) 
+		{
+			if ((name != null) && ((StringUtil) this).I(name) > 0) {
+				HeaderWriter.K(name);
+			}
+			HeaderWriter.jM();
+			for (int i = 0; i < values.x(); i++) {
+				HeaderWriter.b(values.H(i), valueType);
+			}
+			HeaderWriter.jV();
+		}
+
+		internal void WriteArrayIfAny(string name, StringList values, int valueType) 
+		{
+			// Returns when the list is empty or when the name is empty or null. A null list with a
+			// non-empty name still reaches values.x().
+			if (!((name != null) && ((StringUtil) this).I(name) > 0 && values != null) || values.x() == 0) return;
+			this.WriteArray(name, values, valueType);
+		}
+
+
+		internal void WriteRaw(string name, string value) 
+		{
+			HeaderWriter.U(name, value, 2);
+		}
+
+		internal void WriteStringField(string name, string value, int valueType) 
+		{
+			// Skips the field when the name or value is null or empty, so empty strings never
+			// reach the body.
+			if (!((name != null) && ((StringUtil) this).I(name) > 0 && (value != null)) || !(((StringUtil) this).I(value) > 0)) return;
+			HeaderWriter.U(name, value, valueType);
+		}
+
+		internal void WriteBool(string name, bool value) 
+		{
+			HeaderWriter.U(name, value ? "true" : "false", 4);
+		}
+
+		internal void WriteInt(string name, int value) 
+		{
+			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+		}
+
+		internal void WriteLong(string name, long value) 
+		{
+			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+		}
+
+		internal void WriteNull(string name) 
+		{
+			HeaderWriter.U(name, "", 5);
+		}
+
+		internal void ResetContentWriter() {
+			ContentWriter.jj();
+			ContentWriter.x(true);
+			ContentWriter.H(3);
+		}
+
+		/// <summary>
+		/// The list is cleared first. The writer state is saved and then restored in finally, so
+		/// reading the children leaves it as it was even if a read throws.
+		/// </summary>
+		internal void WriteChildValues(StringList values) {
+			values.I();
+			bool savedState = ContentWriter.jx();
+			try {
+				ObjectList nodes = ChildNodes();
+				for (int count = this.ChildCount(), i = 0; i < count; i++) {
+					values.q(((mqZ) nodes[i]).Z());
+				}
+			} finally {
+				ContentWriter.C(savedState);
+			}
+		}
+
+		internal bool IsTrue() {
+			return r("true", NodeText()) == 0;
+		}
+
+		internal int ReadInt() {
+			buffer.I(NodeText());
+			return buffer.e();
+		}
+
+		internal long ReadLong() {
+			buffer.I(NodeText());
+			return buffer.D();
+		}
+
+		internal bool IsNull() {
+			return r("null", NodeText()) == 0;
+		}
+
+
+
+		internal void AppendPath(string path, string suffix) {
+			this.SetPath(path + suffix);
+		}
+
+		internal void AppendIndex(string path, int index) {
+			AppendIndexed(path, index, "");
+		}
+
+		/// <summary>
+		/// For example, path "/json/items", index 2 and suffix "/id" give "/json/items/[2]/id".
+		/// </summary>
+		internal void AppendIndexed(string path, int index, string suffix) {
+			this.SetPath(path + "/[" + index.ToString() + "]" + suffix);
+		}
+
+		internal bool HasPath(string path) {
+			return ContentWriter.p(path);
+		}
+		internal bool TryGetValue(string path, TextBuffer value) {
+			return TryReadValue(path, false, value);
+		}
+
+		/// <summary>
+		/// On success the saved path is restored, but on a missing path or a skipped null it is
+		/// not, so the cursor may be left moved.
+		/// </summary>
+		internal bool TryReadValue(string path, bool skipNull, TextBuffer value) {
+			string savedPath = ContentWriter.p();
+			if (!PathExists(path) || skipNull && IsNull()) return false;
+			else {
+				value.I(ContentWriter.n());
+				ContentWriter.M(savedPath);
+				return true;
+			}
+		}
+
+		internal bool PathExists(string path) {
+			return ContentWriter.T(path);
+		}
+
+		internal bool PathExistsWithSuffix(string path, string suffix) {
+			return PathExists(path + suffix);
+		}
+	}
+}

@@ -1,0 +1,88 @@
+using System;
+
+namespace CloudStorage
+{
+	/// <summary>
+	/// Options for an upload: name, mime type, extension, an open flag and a status code.
+	/// </summary>
+	internal sealed class UploadOptions
+		: System.ICloneable
+	{
+		private TextBuffer2 name = new TextBuffer2();
+		private TextBuffer2 mime = new TextBuffer2();
+		private TextBuffer2 extension = new TextBuffer2();
+		private bool open;
+		private int status;
+		public UploadOptions()
+		{
+			Reset();
+		}
+
+		public void Reset()
+		{
+			open = false;
+			status = 0;
+			name.D();
+			mime.D();
+			extension.D();
+		}
+
+		public bool IsOpen()
+		{
+			return open;
+		}
+
+		public void SetOpen(bool value)
+		{
+			open = value;
+		}
+
+		public string GetName()
+		{
+			return name.K();
+		}
+
+		public void SetName(string value)
+		{
+			name.S(value);
+		}
+
+		public string GetMime()
+		{
+			return mime.K();
+		}
+
+		public void SetMime(string value)
+		{
+			mime.S(value);
+		}
+
+		public string GetExtension()
+		{
+			return extension.K();
+		}
+
+		public void SetExtension(string value)
+		{
+			extension.S(value);
+		}
+
+		public int GetStatus()
+		{
+			return status;
+		}
+
+		public void SetStatus(int value)
+		{
+			status = value;
+		}
+
+		/// <summary>
+		/// Shallow copy; the text buffers are shared with the source.
+		/// </summary>
+		public object Clone()
+		{
+			return MemberwiseClone();
+		}
+	}
+}

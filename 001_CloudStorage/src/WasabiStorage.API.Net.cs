@@ -1,0 +1,279 @@
+using System;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+internal sealed class WasabiImpl : uv<uS, uN, uq> {
+  // constructor
+  public WasabiImpl(object owner, object context) : base(owner, context, 3) {
+    firstList = new ObjectList2();
+    this.secondList = new ObjectList2();
+    thirdList = new ObjectList2();
+    bucketCompliance = new yy();
+    objectCompliance = new yv();
+    events = null;
+    // Events are raised only when the owner is a vg; otherwise the event overrides do nothing.
+    if (owner is vg)
+      events = (vg)owner;
+
+    Reset();
+  }
+
+  // default state
+  private void Reset() {
+    j = true;
+    bucketCompliance.U();
+    objectCompliance.C();
+  }
+
+  protected internal override uS Gf() {
+    return new uS();
+  }
+
+  protected internal override uN Gm() {
+    return new uN();
+  }
+
+  protected internal override uq GQ() {
+    return new uq();
+  }
+
+  protected internal override ObjectList2 GX() {
+    return firstList;
+  }
+
+  protected internal override ObjectList2 Gc() {
+    return secondList;
+  }
+
+  protected internal override ObjectList2 Gt() {
+    return thirdList;
+  }
+
+  // configuration options
+  public yy GetBucketCompliance() {
+    return bucketCompliance;
+  }
+
+  public void SetBucketCompliance(yy value) {
+    bucketCompliance = value;
+  }
+
+  // configuration options
+  public yv GetObjectCompliance() {
+    return objectCompliance;
+  }
+
+  public void SetObjectCompliance(yv value) {
+    objectCompliance = value;
+  }
+
+  // methods
+  public override async Task ExecuteBaseAsync() {
+    await base.ExecuteBaseAsync();
+
+    // Reset runs after the base execute, so overwrite-on-rename goes back to true and both
+    // compliance settings are cleared.
+    Reset();
+  }
+
+  protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
+    // OverwriteOnRename with no value reads back the current flag as "True" or "False"; with a
+    // value it sets the flag and returns an empty string.
+    if (request.H("OverwriteOnRename")) {
+      if (request.a())
+        return j.ToString();
+
+      j = request.T();
+      return "";
+    }
+
+    // These options are taken by the base client but rejected here, so setting or reading one
+    // throws error 202 instead of reaching the base handler.
+    if (request.H("EnableTransferAcceleration") || request.H("UseTransferAcceleration") ||
+        request.H("StorageClass") || request.H("ProductToken") || request.H("UserToken") ||
+        request.H("UseServerSideEncryption")) {
+      throw new ApiException(202, "Unknown config property name \"" + request.n() + "\".");
+    }
+
+    return await base.ExecuteBaseRequestAsync(request);
+  }
+
+  public async Task AppendObjectAsync(string path) {
+    qa();
+
+    TextBuffer2 url = new TextBuffer2();
+
+    e(htl.K(), path, url); // build api url
+    // The append header is added alongside the object path so the request adds data to the
+    // existing object.
+    AddHeader("append", "");
+
+    await C(url.K(), 5, A); // request
+  }
+
+  public async Task GetComplianceAsync(string path) {
+    qa();
+
+    TextBuffer2 url = new TextBuffer2();
+
+    e(htl.K(), path, url); // build api url
+    AddHeader("compliance", "");
+
+    await SendCommandAsync(url.K(), 1, ""); // request
+
+    // parse xml and set state variable
+    if (await b("/BucketComplianceConfiguration")) {
+      // this is a bucket data object (bucket compliance)
+      bucketCompliance.U();
+
+      if (await T("/BucketComplianceConfiguration/Status"))
+        bucketCompliance.a(I());
+
+      if (await T("/BucketComplianceConfiguration/LockTime"))
+        bucketCompliance.r(I());
+
+      if (await T("/BucketComplianceConfiguration/IsLocked"))
+        bucketCompliance.b(I());
+
+      if (await T("/BucketComplianceConfiguration/RetentionDays"))
+        bucketCompliance.l(g());
+
+      if (await T("/BucketComplianceConfiguration/ConditionalHold"))
+        bucketCompliance.W(I());
+
+      if (await T("/BucketComplianceConfiguration/DeleteAfterRetention"))
+        bucketCompliance.U(I());
+    }
+    else if (await b("/ObjectComplianceConfiguration")) {
+      // this is an object data object (object compliance)
+      objectCompliance.C();
+
+      if (await T("/ObjectComplianceConfiguration/RetentionTime"))
+        objectCompliance.C(I());
+
+      if (await T("/ObjectComplianceConfiguration/ConditionalHold"))
+        objectCompliance.p(I());
+
+      if (await T("/ObjectComplianceConfiguration/LegalHold"))
+        objectCompliance.U(I());
+
+      if (await T("/ObjectComplianceConfiguration/SHA256"))
+        objectCompliance.b(I());
+    }
+  }
+
+  public async Task RenameBucketAsync(string bucket, string newName) {
+    TextBuffer2 url = new TextBuffer2();
+
+    e(bucket, "", url); // build api url
+    // Bucket renames skip qa and the path-based url, building the url from the bucket name alone,
+    // and never send the Overwrite header.
+    AddRequestHeader("Destination", newName);
+
+    await SendCommandAsync(url.K(), 8, ""); // request
+  }
+
+  public async Task RenameFolderAsync(string path, string destination) {
+    await RenameAsync(path, destination, true);
+  }
+
+  public async Task RenameObjectAsync(string path, string destination) {
+    await RenameAsync(path, destination, false);
+  }
+
+  public async Task UpdateComplianceAsync(string path) {
+    qa();
+
+    TextBuffer2 url = new TextBuffer2();
+
+    TT xml = new TT();
+
+    e(htl.K(), path, url); // build api url
+    AddHeader("compliance", "");
+
+    // generate xml from state
+    xml.K(false);
+
+    // A zero result from W selects bucket compliance; any other value writes object compliance.
+    if (W(path) == 0) {
+      // this is a bucket data object (bucket compliance)
+      xml.r("BucketComplianceConfiguration");
+      xml.b("Status", this.bucketCompliance.b());
+
+      // When the status written is disabled, the lock, retention and hold fields are left out of
+      // the document.
+      if (!xml.eJ("disabled")) {
+        xml.b("LockTime", this.bucketCompliance.T());
+
+        // A negative retention value means unset, so RetentionDays is omitted rather than sent as
+        // a negative number.
+        if (this.bucketCompliance.r() > -1)
+          xml.T("RetentionDays", this.bucketCompliance.r());
+
+        xml.b("ConditionalHold", this.bucketCompliance.v());
+        xml.b("DeleteAfterRetention", this.bucketCompliance.I());
+      }
+
+      xml.D("BucketComplianceConfiguration");
+    }
+    else {
+      // this is an object data object (object compliance)
+      xml.r("ObjectComplianceConfiguration");
+      // The SHA256 value read back from the service is never written here.
+      xml.b("RetentionTime", this.objectCompliance.e());
+      xml.b("ConditionalHold", objectCompliance.b());
+      xml.b("LegalHold", objectCompliance.o());
+      xml.D("ObjectComplianceConfiguration");
+    }
+
+    await SendCommandAsync(url.K(), 5, xml.K()); // request
+  }
+
+  private async Task RenameAsync(string path, string destination, bool prefix) {
+    qa();
+
+    TextBuffer2 url = new TextBuffer2();
+
+    e(htl.K(), path, url); // build api url
+    AddRequestHeader("Destination", destination);
+
+    // The overwrite flag is read at call time, so a rename uses whatever OverwriteOnRename last
+    // set, defaulting to true.
+    if (j)
+      AddRequestHeader("Overwrite", "true");
+
+    // Folder renames send the prefix header so every key under the path moves; object renames
+    // leave it out.
+    if (prefix)
+      AddRequestHeader("X-Wasabi-Prefix", "true");
+
+    await SendCommandAsync(url.K(), 8, ""); // request
+  }
+
+  // events
+  public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] cancel) {
+    if (events != null) {
+      events.FireFragmentComplete(fragment, fragmentCount, cancel);
+    }
+  }
+
+  /// <summary>
+  /// Part listing results are forwarded as the PartList event.
+  /// </summary>
+  public override void k(int partNumber, string eTag, string lastModified, long size, string uploadId, string key, string storageClass) {
+    if (events != null) {
+      events.FirePartList(partNumber, eTag, lastModified, size, uploadId, key, storageClass);
+    }
+  }
+
+  private ObjectList2 firstList, secondList, thirdList;
+
+  // subscriptions
+  private vg events;
+
+  // customizable state
+  private yy bucketCompliance;
+  private yv objectCompliance;
+}
+
+}  // namespace

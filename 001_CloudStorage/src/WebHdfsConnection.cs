@@ -1,0 +1,628 @@
+using System;
+using System.IO;
+using System.Runtime.CompilerServices;
+namespace CloudStorage {
+	internal class WebHdfsConnection : TreeNodeBase, IResourceListener, IBlobSettings, IBlobEvents {
+		private int authMechanism; // AuthMechanism.
+		private long readLength; // Length.
+		private bool recursiveDelete; // RecursiveDelete.
+		private bool redirected;
+		private ContentSummary2 contentSummary = new ContentSummary2(); // GetContentSummary results
+		private ObjectList customParams = new ObjectList();
+		private ObjectList fileStatuses = new ObjectList(); // ListStatus results
+		private TextBuffer createPermission = new TextBuffer(); // CreatePermission.
+		private TextBuffer delegationToken = new TextBuffer();
+		private TextBuffer password = new TextBuffer();
+		private TextBuffer baseUrl = new TextBuffer();
+		private TextBuffer userName = new TextBuffer();
+		private ByteBuffer fileData = new ByteBuffer();
+		private IResourceListener listener = null;
+		#region Constructors
+		public WebHdfsConnection(object owner, object context) : base(owner, context) {
+			if (owner is IResourceListener) listener = (IResourceListener)owner;
+			this.InitializeState();
+		}
+		#endregion
+		#region Private Methods
+		private void InitializeState() {
+			redirected = false;
+			authMechanism = 0;
+			readLength = -1L;
+			recursiveDelete = true;
+			QM(3);
+			this.createPermission.n();
+			contentSummary.Reset(); // GetContentSummary results
+			delegationToken.n();
+			password.n();
+			baseUrl.n();
+			this.userName.n();
+			fileData.q();
+			customParams.Clear();
+			fileStatuses.Clear();
+		}
+		#endregion
+		#region Properties
+		public string ChildNodes() { return delegationToken.M(); }
+		public void SetDelegationToken(string value) {
+			if (!delegationToken.Z(value)) {
+				delegationToken.I(value);
+				ApplyAuthMechanism();
+			}
+		}
+		public override int GetAuthMechanism() { return authMechanism; }
+		public void SetAuthMechanism(int value) {
+			if (value < 0 || value > 5) throw new ServiceException(202, "AuthMechanism must be set to 0, 1, 2, 3, 4, or 5.");
+			if (authMechanism != value) {
+				authMechanism = value;
+				ApplyAuthMechanism();
+			}
+		}
+		public ContentSummary2 NodePath() { return contentSummary; }
+		public string ChildCount() { return password.M(); }
+		public void SetPassword(string value) {
+			if (!password.Z(value)) {
+				password.I(value);
+				ApplyAuthMechanism();
+			}
+		}
+		public ObjectList GetExtraParameters() { return customParams; }
+		public long GetReadLength() { return readLength; }
+		public void SetReadLength(long value) { readLength = value; }
+		public byte[] ElementName() { return fileData.v(); }
+		public void SetWriteBuffer(byte[] value) {
+			fileData.C(value);
+		}
+		public ObjectList GetFileStatuses() { return fileStatuses; }
+		public string SubTree() { return baseUrl.M(); }
+		public void SetBasePath(string value) {
+			baseUrl.I(value);
+			if (baseUrl.T() > 0) {
+				if (baseUrl.ee("/")) {
+					baseUrl.T(0, baseUrl.T() - 1);
+				}
+				if (!baseUrl.et("")) baseUrl.v(""); // Remove any query-string.
+			}
+		}
+		public string GetUserName() { return this.userName.M(); }
+
+		public void SetUserName(string value) {
+			if (!this.userName.Z(value)) {
+				this.userName.I(value);
+				ApplyAuthMechanism();
+			}
+		}
+		#endregion
+		#region Methods
+		public override void ResetRequest() {
+			base.ResetRequest();
+			this.InitializeState();
+		}
+		protected override internal string GetOrSetProperty(ConfigLine line) {
+			if (line.l("CreatePermission")) {
+				if (line.p()) return this.createPermission.M();
+				this.createPermission.I(line.e());
+			}
+			else if (line.l("HomeDir") && line.p()) {
+				this.GetHomeDirectory(rdf);
+				return rdf.M();
+			}
+			else if (line.l("RecursiveDelete")) {
+				if (line.p()) return recursiveDelete ? "True" : "False";
+				recursiveDelete = line.g();
+			}
+			else {
+				return base.GetOrSetProperty(line);
+			}
+			return "";
+		}
+		public void AppendPath(string name, string value) {
+			this.Aj(customParams, name, value, false);
+		}
+		public void Append(string filePath) {
+			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			UploadFile(filePath, true, false);
+		}
+		public void Delete(string path) {
+			this.Z(path, "Path must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer();
+			BuildUrl("DELETE", path, url);
+			Jm("recursive", recursiveDelete ? "true" : "false");
+			a(url.M(), 6, ""); // DELETE
+		}
+		public void OpenFile(string filePath) {
+			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+
+			// First, verify they're not attempting to download a folder:
+			FileStatus2 status = new FileStatus2(); // resource for given filePath
+			LookupFileStatus(filePath, status);
+			if (status.GetFileType() == 1) throw new ServiceException(607, "The specified resource is a folder and cannot be downloaded");
+
+			ReadFile(filePath);
+		}
+		public void InvokeOperation(string httpMethod, string path, string op) {
+			JB(op, "Op must be specified when calling this method.");
+			int method = Y(httpMethod, 1);
+			if (method != 1 && method != 2 && method != 5 && method != 6) throw new ServiceException(202, "HttpMethod must be GET, POST, PUT, or DELETE.");
+			TextBuffer url = new TextBuffer();
+			BuildUrl(op, path, url);
+			a(url.M(), method, "");
+			if (base.IsJsonContent()) {
+				TextBuffer response = new TextBuffer();
+				eb(response);
+				PV(response);
+			}
+		}
+		public void PathExists(string path) {
+			TextBuffer url = new TextBuffer();
+			BuildUrl("GETCONTENTSUMMARY", path, url);
+			a(url.M(), 1, ""); // GET
+			contentSummary.Reset(); // Reset ContentSummary results.
+			ParseContentSummary(contentSummary);
+		}
+		public void GetFileStatus(string path) {
+			fileStatuses.Clear();
+			FileStatus2 status = new FileStatus2();
+			FetchFileStatus(path, status);
+			fileStatuses.Add(status);
+			FireResourceList(status.GetPathSuffix(), status.GetPath(), status.GetFileType(), status.GetModificationTime(), status.GetAccessTime(), status.GetLength(), status.GetPermission(), status.GetOwner(), status.GetGroup(), status.GetReplication());
+		}
+		public void Concat(string targetPath, string sourcePaths) {
+			this.Z(targetPath, "TargetFilePath must be specified when calling this method", true);
+			this.Z(sourcePaths, "SourceFilePaths must be specified when calling this method", true);
+			TextBuffer target = new TextBuffer();
+			StringList sources = new StringList();
+			if (Y("/", targetPath, 1) != 0) {
+				target.K('/');
+			}
+			target.v(targetPath);
+			g(sourcePaths, ",", sources, true, false, true);
+			if (sources.x() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
+			for (int i = 0; i < sources.x(); i++) {
+				if (Y("/", sources.H(i), 1) != 0) {
+					rdf.I("/");
+					rdf.v(sources.H(i));
+					sources.q(i, rdf.M());
+				}
+			}
+			T(sources, ",", rdf);
+			TextBuffer url;
+			url = new TextBuffer();
+			BuildUrl("CONCAT", target.M(), url);
+			Jm("sources", rdf.M());
+			a(url.M(), 2, ""); // POST
+		}
+		public void ListStatus(string path) {
+			TextBuffer url = new TextBuffer();
+			BuildUrl("LISTSTATUS", path, url);
+			a(url.M(), 1, ""); // GET
+			fileStatuses.Clear();
+			ParseFileStatuses(path);
+		}
+		public string CreateDirectory(string dirPath) {
+			this.Z(dirPath, "NewDirPath must be specified when calling this method.", true);
+			NormalizePath(dirPath, rdf);
+			TextBuffer url = new TextBuffer();
+			BuildUrl("MKDIRS", rdf.M(), url);
+			JV("permission", this.createPermission.M());
+			a(url.M(), 5, ""); // PUT
+			CheckBooleanResult();
+			return rdf.M();
+		}
+		public void Rename(string fromPath, string toPath) {
+			this.Z(fromPath, "FromPath must be specified when calling this method.", true);
+			this.Z(toPath, "ToPath must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer();
+			BuildUrl("RENAME", fromPath, url);
+			Jm("destination", toPath);
+			a(url.M(), 5, ""); // PUT
+			CheckBooleanResult();
+		}
+		public void SetReplication(string filePath, int replication) {
+			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			if (replication < 0 || replication > 32767) throw new ServiceException(202, "Replication must be a value in the range 0-32767 (inclusive).");
+			TextBuffer url = new TextBuffer();
+			BuildUrl("SETREPLICATION", filePath, url);
+			if (replication > 0) {
+				JJ("replication", replication);
+			}
+			a(url.M(), 5, ""); // PUT
+			CheckBooleanResult();
+		}
+		public void SetOwner(string path, string owner, string group) {
+			this.Z(path, "Path must be specified when calling this method.", true);
+			if (((StringUtil)this).I(owner) == 0 && ((StringUtil)this).I(group) == 0) return; // no change
+			TextBuffer url = new TextBuffer();
+			BuildUrl("SETOWNER", path, url);
+			JV("owner", owner);
+			JV("group", group);
+			a(url.M(), 5, ""); // PUT
+		}
+		public void SetPermission(string path, string permission) {
+			this.Z(path, "Path must be specified when calling this method.", true);
+			TextBuffer url = new TextBuffer();
+			BuildUrl("SETPERMISSION", path, url);
+			JV("permission", permission);
+			a(url.M(), 5, ""); // PUT
+		}
+		public void SetTimes(string path, long modificationTime, long accessTime) {
+			this.Z(path, "Path must be specified when calling this method.", true);
+			if (modificationTime < 0L && accessTime < 0L) return; // No change.
+			TextBuffer url = new TextBuffer();
+			BuildUrl("SETTIMES", path, url);
+			if (modificationTime >= 0L) {
+				Jo("modificationtime", modificationTime);
+			}
+			if (accessTime >= 0L) {
+				Jo("accesstime", accessTime);
+			}
+			a(url.M(), 5, ""); // PUT
+		}
+		public bool Truncate(string filePath, long newSize) {
+			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			if (newSize < 0L) throw new ServiceException(202, "NewSize must be greater than or equal to 0.");
+			TextBuffer url = new TextBuffer();
+			BuildUrl("TRUNCATE", filePath, url);
+			Jo("newlength", newSize);
+			a(url.M(), 2, ""); // POST
+			this.SetPath("/json/boolean");
+			return IsTrue();
+		}
+		public string CreateFile(string filePath) {
+			this.Z(filePath, "NewFilePath must be specified when calling this method.", true);
+			NormalizePath(filePath, rdf);
+			UploadFile(rdf.M(), false, true);
+			return rdf.M();
+		}
+		private void BuildUrl(string op, string path, TextBuffer url) {
+			TextBuffer encodedPath = new TextBuffer();
+			encodedPath.I(path);
+			url.I(baseUrl.M());
+			if (Y("/", path, 1) != 0) url.K('/');
+			url.eK(encodedPath.M());
+			url.S("%2F", "/");
+			Jm("op", op);
+		}
+		private void NormalizePath(string path, TextBuffer result) {
+			result.n();
+			if (Y("/", path, 1) != 0) {
+				result.K('/');
+			}
+			result.v(path);
+			if (result.T() > 1 && result.ee("/")) {
+				result.T(0, result.T() - 1);
+			}
+		}
+		private void ReadFile(string filePath) {
+			try {
+				TextBuffer url = new TextBuffer();
+				BuildUrl("OPEN", filePath, url);
+				eJ(true);
+				if (rct > 0L) Jo("offset", rct);
+				if (readLength > -1L) Jo("length", readLength);
+				eu(true);
+				Qy(1);
+				this.AL(url.M(), 1, "", false); // GET
+			}
+			finally {
+				this.mA();
+			}
+			this.W(fileData, true);
+		}
+		private FileStatus2 FindCachedStatus(string path) {
+			for (int i = 0; i < fileStatuses.Count; i++) {
+				FileStatus2 status = (FileStatus2) fileStatuses[i];
+				if (((StringUtil) this).v(path, status.GetPath()) == 0) return status;
+			}
+			return null;
+		}
+		private void LookupFileStatus(string path, FileStatus2 status) {
+			FileStatus2 cached = FindCachedStatus(path);
+			if (cached != null) {
+				status.CopyFrom(cached);
+			}
+			else {
+				FetchFileStatus(path, status);
+			}
+		}
+		private void GetHomeDirectory(TextBuffer result) {
+			TextBuffer url = new TextBuffer();
+			BuildUrl("GETHOMEDIRECTORY", "", url);
+			a(url.M(), 1, ""); // GET
+			this.SetPath("/json/Path");
+			result.I(NodeText());
+		}
+		protected internal void FetchFileStatus(string path, FileStatus2 status) {
+			TextBuffer normalized = new TextBuffer();
+			TextBuffer url = new TextBuffer();
+			NormalizePath(path, normalized);
+			BuildUrl("GETFILESTATUS", normalized.M(), url);
+			a(url.M(), 1, ""); // GET
+			this.ParseFileStatus("/json/FileStatus", status);
+			status.SetPath(normalized.M());
+			int slash;
+			if (normalized.T() > 1 && (slash = normalized.eY('/')) > -1) {
+				normalized.C(slash + 1);
+				status.SetPathSuffix(normalized.M());
+			}
+		}
+		private void ParseContentSummary(ContentSummary2 summary) {
+			if (base.PathExists("/json/ContentSummary/directoryCount")) {
+				summary.SetDirectoryCount(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/fileCount")) {
+				summary.SetFileCount(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/quota")) {
+				summary.SetQuota(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/length")) {
+				summary.SetLength(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/spaceQuota")) {
+				summary.SetSpaceQuota(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/spaceConsumed")) {
+				summary.SetSpaceConsumed(ReadLong());
+			}
+			if (base.PathExists("/json/ContentSummary/typeQuota")) {
+				int count = base.ChildCount();
+				for (int i = 1; i <= count; i++) {
+					TextBuffer typeName = new TextBuffer();
+					this.AppendIndex("/json/ContentSummary/typeQuota", i);
+					typeName.I(NodeText());
+					AppendIndexed("/json/ContentSummary/typeQuota", i, "/quota");
+					long quota = ReadLong();
+					AppendIndexed("/json/ContentSummary/typeQuota", i, "/consumed");
+					long consumed = ReadLong();
+					summary.AddTypeQuota(quota, typeName.M(), consumed);
+				}
+			}
+		}
+		private void ParseFileStatuses(string path) {
+			TextBuffer prefix = new TextBuffer();
+			if (Y("/", path, 1) != 0) {
+				prefix.K('/');
+			}
+			prefix.v(path);
+			if (!prefix.ee("/")) {
+				prefix.K('/');
+			}
+			TextBuffer node = new TextBuffer();
+			this.SetPath("/json/FileStatuses/FileStatus");
+			int count = base.ChildCount();
+			for (int i = 1; i <= count; i++) {
+				FileStatus2 status = new FileStatus2();
+				node.K("/json/FileStatuses/FileStatus/[%d]", new object[] {
+					i
+				});
+				this.ParseFileStatus(node.M(), status);
+				status.ApplyPathSuffix(prefix.M());
+				fileStatuses.Add(status);
+				FireResourceList(status.GetPathSuffix(), status.GetPath(), status.GetFileType(), status.GetModificationTime(), status.GetAccessTime(), status.GetLength(), status.GetPermission(), status.GetOwner(), status.GetGroup(), status.GetReplication());
+			}
+		}
+		private void ParseFileStatus(string node, FileStatus2 status) {
+			if (this.PathExistsWithSuffix(node, "/accessTime")) {
+				status.SetAccessTime(ReadLong());
+			}
+			if (this.PathExistsWithSuffix(node, "/blockSize")) {
+				status.SetBlockSize(ReadLong());
+			}
+			if (this.PathExistsWithSuffix(node, "/childrenNum")) {
+				status.SetChildrenNum(ReadLong());
+			}
+			if (this.PathExistsWithSuffix(node, "/group")) {
+				status.SetGroup(NodeText());
+			}
+			if (this.PathExistsWithSuffix(node, "/modificationTime")) {
+				status.SetModificationTime(ReadLong());
+			}
+			if (this.PathExistsWithSuffix(node, "/pathSuffix")) {
+				TextBuffer suffix = new TextBuffer();
+				suffix.I(NodeText());
+				status.SetPathSuffix(suffix.M());
+			}
+			if (this.PathExistsWithSuffix(node, "/owner")) {
+				status.SetOwner(NodeText());
+			}
+			if (this.PathExistsWithSuffix(node, "/permission")) {
+				status.SetPermission(NodeText());
+			}
+			if (this.PathExistsWithSuffix(node, "/replication")) {
+				status.SetReplication(ReadInt());
+			}
+			if (this.PathExistsWithSuffix(node, "/length")) {
+				status.SetLength(ReadLong());
+			}
+			if (this.PathExistsWithSuffix(node, "/symlink")) {
+				status.SetSymlink(NodeText());
+			}
+			if (this.PathExistsWithSuffix(node, "/type")) {
+				if (r("DIRECTORY", NodeText()) == 0) {
+					status.SetFileType(1);
+				}
+				else if (r("SYMLINK", NodeText()) == 0) {
+					status.SetFileType(2);
+				}
+				else {
+					status.SetFileType(0);
+				}
+			}
+		}
+		protected internal void GetWriteLocation(string path, string op, TextBuffer location) {
+			int method = 2;
+			if (((StringUtil) this).v(op, "CREATE") == 0) method = 5; else if (((StringUtil) this).v(op, "OPEN") == 0) method = 1;
+			BuildUrl(op, path, location);
+			if (((StringUtil) this).v(op, "CREATE") == 0) {
+				Jm("overwrite", this.rcr ? "true" : "false");
+				JV("permission", this.createPermission.M());
+			}
+			Jm("noredirect", "true");
+			a(location.M(), method, "");
+			if (!TryGetValue("/json/Location", location) || location.T() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
+		}
+		private void UploadFile(string path, bool append, bool allowTempFile) {
+			this.my();
+			TextBuffer tempPath = new TextBuffer();
+			bool tempCreated = false;
+			long contentLength = eI(fileData);
+			if (allowTempFile && (contentLength > 0L || this.rcy != null) && this.mk()) {
+				ea(tempPath);
+				AB(tempPath.M(), true, fileData, this.rcy);
+				tempCreated = true;
+				contentLength = el(tempPath.M());
+			}
+			try {
+				this.N = true;
+				TextBuffer location = new TextBuffer();
+				this.mR();
+				GetWriteLocation(path, append ? "APPEND" : "CREATE", location);
+				bool useFile = eh(tempPath.M());
+				int method = (append ? 2 : 5);
+				this.redirected = true;
+				eS(contentLength);
+				if (useFile) {
+					WriteBody(location.M(), method, fileData.v(), fileData.l(), true);
+				}
+				else {
+					a(location.M(), method, "");
+				}
+			}
+			finally {
+				this.N = false;
+				this.mH();
+				if (tempCreated) this.eM(tempPath.M());
+				EndWrite();
+			}
+		}
+		private void CheckBooleanResult() {
+			this.SetPath("/json/boolean");
+			if (!IsTrue()) throw new ServiceException(600, "The operation failed for an unspecified reason (the server returned 'false')");
+		}
+		private void ApplyAuthMechanism() {
+			if (authMechanism == 0 || authMechanism == 1) {
+				QM(3);
+			}
+			else if (authMechanism == 5) {
+				QM(6);
+				base.Nj(delegationToken.M());
+			}
+			else {
+				if (authMechanism == 2) {
+					QM(0);
+				}
+				else if (authMechanism == 3) {
+					QM(4);
+				}
+				else if (authMechanism == 4) {
+					QM(5);
+				}
+				else {
+					throw new ServiceException(202, "Unknown AuthMechanism.");
+				}
+				base.QQ(this.userName.M());
+				base.Qd(password.M());
+			}
+		}
+		private void AddCustomParams(bool skipExisting) {
+			int i = 0;
+			while (i < customParams.Count) {
+				NameValuePair param = (NameValuePair) customParams[i];
+				if (!skipExisting || !JX(rda, param.b())) Jm(param.b(), param.n());
+				i++;
+			}
+		}
+		private void BuildRequestUrl(string url, TextBuffer result) {
+			result.I(url);
+			result.p();
+			if (this.redirected) return; // Redirected to DataNode URL, rather than NameNode.
+			if (authMechanism == 1 && this.userName.T() > 0) {
+				this.Jm("user.name", this.userName.M());
+			}
+			this.AddCustomParams(false);
+			int queryStart = result.eR('?');
+			if (queryStart > -1) {
+				StringList pairs;
+				pairs = new StringList();
+				J(result.ef(queryStart + 1), "&", pairs);
+				result.T(0, queryStart);
+				TextBuffer name = new TextBuffer();
+				TextBuffer value = new TextBuffer();
+				int i = 0;
+				while (i < pairs.x()) {
+					name.I(pairs.H(i));
+					int separator = name.eR('=');
+					if (separator >= 0 && separator < name.T() - 1) {
+						if (separator == 0) {
+							i++;
+							continue;
+						}
+						value.I(name.ef(separator + 1));
+						name.T(0, separator);
+					} else value.n();
+					Jm(name.M(), value.M());
+					i++;
+				}
+			}
+			for (int j = 0; j < rda.Count; j++) {
+				NameValuePair param = (NameValuePair) rda[j];
+				result.K(j > 0 ? '&' : '?');
+				result.eK(param.b());
+				result.K('=');
+				result.eK(param.n());
+			}
+		}
+		protected internal override void WriteBody(string url, int method, byte[] data, int length, bool finish) {
+			if (length < 0) length = data.Length;
+			TextBuffer requestUrl = new TextBuffer();
+			try {
+				BuildRequestUrl(url, requestUrl);
+				((StringUtil) this).C(ByteArrayHelper.fC(requestUrl.M()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				et(requestUrl.M());
+				C(data, 0, length);
+				D(method, finish);
+			}
+			finally {
+				if (!this.N) mR();
+				this.mS();
+				EndWrite();
+			}
+		}
+		protected internal override void EndWrite() {
+			this.redirected = false;
+			Qy(0);
+			base.EndWrite();
+		}
+		protected internal override void ThrowRemoteException(TextBuffer response) {
+			TextBuffer message = new TextBuffer();
+			ResetContentWriter();
+			try {
+				ContentWriter.I(response.M());
+				ContentWriter.jI();
+				ContentWriter.M("/json/RemoteException/exception");
+				message.K("Server Error [%s]", new Object[] {
+					NodeText()
+				});
+				if (base.PathExists("/json/RemoteException/message")) {
+					message.v(": ");
+					message.v(NodeText());
+				}
+			}
+			catch (System.Exception) {
+				message.J(response.S());
+			}
+			if (message.et("SecurityException") || message.et("AccessControlException")) {
+				throw new ServiceException(603, message.M());
+			}
+			throw new ServiceException(600, message.M());
+		}
+		#region Public Methods for Async Calls
+		public void FireResourceList(string pathSuffix, string path, int fileType, long modificationTime, long accessTime, long length, string permission, string owner, string group, int replication) {
+			if (listener != null) {
+				listener.FireResourceList(pathSuffix, path, fileType, modificationTime, accessTime, length, permission, owner, group, replication);
+			}
+		}
+		#endregion
+		#endregion
+	}
+}

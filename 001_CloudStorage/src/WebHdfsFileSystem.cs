@@ -1,0 +1,864 @@
+namespace CloudStorage
+{
+	using System;
+	using System.Threading.Tasks;
+
+	internal class WebHdfsFileSystem : ClientBase, IFileSystemListener, ICertificateHolder, ICloudClient
+	{
+		// Instance Data Declarations
+		private bool useLocationUrl;
+		private int authMechanism;
+		private ContentSummary contentSummary = new ContentSummary();
+		private ObjectList2 requestParams = new ObjectList2();
+		private ObjectList2 fileStatuses = new ObjectList2();
+		private long readLength;		private bool recursiveDelete;
+		private TextBuffer2 createPermission = new TextBuffer2();
+		private TextBuffer2 userName = new TextBuffer2();
+		private TextBuffer2 password = new TextBuffer2();
+		private TextBuffer2 basePath = new TextBuffer2();
+		private TextBuffer2 servicePrincipal = new TextBuffer2();
+		private ByteBuffer2 contentBuffer = new ByteBuffer2();
+
+		IFileSystemListener listener = null;
+
+		public WebHdfsFileSystem(Object owner, Object context) : base(owner, context)
+		{
+			if (owner is IFileSystemListener)
+				listener = (IFileSystemListener) owner;
+
+			InitializeDefaults();
+		}
+		// Methods
+		private void InitializeDefaults()
+		{
+			useLocationUrl = false;
+			authMechanism = 0;
+			readLength = -1L;
+			recursiveDelete = true;
+			this.ig(3);
+			createPermission.D();
+			this.contentSummary.C();
+			userName.D();
+			password.D();
+			basePath.D();
+			servicePrincipal.D();
+			contentBuffer.l();
+			requestParams.Clear();
+			fileStatuses.Clear();
+		}
+
+		public String GetUserName() {
+			return userName.K();
+		}
+
+		public void SetUserName(String value) {
+			if (!userName.Z(value)) {
+				userName.S(value);
+				ApplyAuthMechanism();
+			}
+		}
+
+		public override int GetAuthMechanism()
+		{
+			return authMechanism;
+		}
+
+		public void SetAuthMechanism(int value)
+		{
+			if (value < 0 || value > 5) {
+				throw new ApiException(202,
+				                    "AuthMechanism must be set to 0, 1, 2, 3, 4, or 5.");
+			}
+			if (authMechanism != value) {
+				authMechanism = value;
+				ApplyAuthMechanism();
+			}
+		}
+
+		public ContentSummary GetContentSummary() {
+			return contentSummary;
+		}
+
+		public String GetPassword() {
+			return password.K();
+		}
+
+		public void SetPassword(String value)
+		{
+			if (!password.Z(value)) {
+				password.S(value);
+				ApplyAuthMechanism();
+			}
+		}
+
+		public ObjectList2 GetRequestParams() {
+			return requestParams;
+		}
+
+		public long GetReadLength()
+		{
+			return readLength;
+		}
+
+		public void SetReadLength(long value)
+		{
+			readLength = value;
+		}
+
+		public Byte[] GetContentBuffer() {
+			return contentBuffer.b();
+		}
+
+		public void SetContentBuffer(Byte[] value) {
+			contentBuffer.I(value);
+		}
+
+		public ObjectList2 GetFileStatuses()
+		{
+			return fileStatuses;
+		}
+
+		public String GetBasePath()
+		{
+			return basePath.K();
+		}
+
+		public void SetBasePath(String value) {
+			basePath.S(value);
+			if (basePath.W() > 0) {
+				if (basePath.ee("/")) {
+					basePath.n(0, basePath.W() - 1);
+				}
+
+				if (!basePath.eJ("")) {
+					basePath.v("");
+				}
+			}
+		}
+
+		public String GetServicePrincipal() {
+			return servicePrincipal.K();
+		}
+
+		public void SetServicePrincipal(String value)
+		{
+			if (!servicePrincipal.Z(value)) {
+				servicePrincipal.S(value);
+				ApplyAuthMechanism();
+			}
+		}
+
+		public async override Task ReinitializeAsync() {
+			await base.ReinitializeAsync();
+			InitializeDefaults();
+		}
+
+		protected internal async override Task<string> GetConfigValueAsync(CommandRequest request) {
+			String result;
+			if (request.H("CreatePermission")) {
+				if (request.a()) {
+					result = createPermission.K();
+					return result;
+				}
+				createPermission.S(request.U());
+			}
+			else if (request.H("HomeDir") && request.a()) {
+				await this.GetHomeDirectoryAsync(ExtraBuffer);
+				result = ExtraBuffer.K();
+				return result;
+			}
+			else if (request.H("RecursiveDelete")) {
+				if (request.a()) {
+					result = (recursiveDelete ? "True" : "False");
+					return result;
+				}
+				recursiveDelete = request.T();
+			}
+			else {
+				String baseResult = await base.GetConfigValueAsync(request);
+				result = baseResult;
+				return result;
+			}
+			result = "";
+			return result;
+		}
+
+		public async Task AddRequestParamAsync(String name, String value)
+		{
+			SetHeaderIn(requestParams, name, value, false);
+		}
+
+		public async Task OpenFileAsync(String filePath) {
+			ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+			await this.WriteFileAsync(filePath, true, false);
+		}
+
+		public async Task DeleteAsync(String path) {
+			ThrowIfEmpty(path, "Path must be specified when calling this method.", true);
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("DELETE", path, url);
+			AddHeader("recursive", (this.recursiveDelete ? "true" : "false"));
+			await this.SendCommandAsync(url.K(), 6, "");
+		}
+
+		public async Task DownloadFileAsync(String filePath)
+		{
+			ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+			FileStatus status = new FileStatus();
+			await this.EnsureFileStatusAsync(filePath, status);
+			if (status.J() == 1)
+				throw new ApiException(607, "The specified resource is a folder and cannot be downloaded");
+			await this.OpenStreamAsync(filePath);
+		}
+
+		public async Task SendRequestAsync(String httpMethod, String path, String op) {
+			CheckNotEmpty(op, "Op must be specified when calling this method.");
+			int method;
+			method = ParseHttpMethod(httpMethod, 1);
+			if (method != 1 &&
+			          method != 2 &&
+			          method != 5 &&
+			          method != 6)
+			{
+				throw new ApiException(202,
+				                    "HttpMethod must be GET, POST, PUT, or DELETE.");
+			}
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl(op, path, url);
+			await this.SendCommandAsync(url.K(), method, "");
+
+			if (this.S()) {
+				TextBuffer2 body = new TextBuffer2();
+				ReadBodyText(body);
+				await SendBodyAsync(body);
+			}
+		}
+
+		public async Task GetContentSummaryAsync(String path)
+		{
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("GETCONTENTSUMMARY", path, url);
+			await this.SendCommandAsync(url.K(), 1, "");
+			contentSummary.C();
+			await FillContentSummaryAsync(contentSummary);
+		}
+
+		public async Task GetFileStatusAsync(String path) {
+			fileStatuses.Clear();
+
+			FileStatus status = new FileStatus();
+			await FetchFileStatusAsync(path, status);
+			fileStatuses.Add(status);
+			FireResourceList(status.I(), status.x(), status.J(),
+			                 status.v(), status.b(), status.K(), status.W(), status.a(),
+			                 status.r(), status.H());
+		}
+
+		public async Task ConcatAsync(String targetFilePath, String sourceFilePaths) {
+			ThrowIfEmpty(targetFilePath, "TargetFilePath must be specified when calling this method", true);
+			ThrowIfEmpty(sourceFilePaths, "SourceFilePaths must be specified when calling this method", true);
+
+			TextBuffer2 target = new TextBuffer2();
+			StringList2 sources = new StringList2();
+
+			if (l("/", targetFilePath, 1) != 0) {
+				target.r('/');
+			}
+
+			target.v(targetFilePath);
+
+			SplitValues(sourceFilePaths, ",", sources, true, false, true);
+			if (sources.U() == 0) {
+				throw new ApiException(202,
+				                    "Invalid SourceFilePaths value; must contain at least one non-empty path.");
+			}
+
+			for (int index = 0; index < sources.U(); index++) {
+				if (l("/", sources.U(index), 1) != 0) {
+					ExtraBuffer.S("/");
+					ExtraBuffer.v(sources.U(index));
+					sources.e(index, ExtraBuffer.K());
+				}
+			}
+
+			WriteJoinedValues(sources, ",", ExtraBuffer);
+
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("CONCAT", target.K(), url);
+			AddHeader("sources", ExtraBuffer.K());
+			await this.SendCommandAsync(url.K(), 2, "");
+		}
+
+		public async Task ListDirectoryAsync(String path) {
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("LISTSTATUS", path, url);
+			await this.SendCommandAsync(url.K(), 1, "");
+
+			fileStatuses.Clear();
+			await this.ListStatusesAsync(path);
+		}
+
+		public async Task<String> CreateDirectoryAsync(String newDirPath) {
+			ThrowIfEmpty(newDirPath, "NewDirPath must be specified when calling this method.", true);
+
+			NormalizePath(newDirPath, ExtraBuffer);
+
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("MKDIRS", ExtraBuffer.K(), url);
+			AddHeaderIfValue("permission", createPermission.K());
+
+			await this.SendCommandAsync(url.K(), 5, "");
+			CheckBooleanResult();
+			return ExtraBuffer.K();
+		}
+
+		public async Task RenameAsync(String fromPath, String toPath) {
+			ThrowIfEmpty(fromPath, "FromPath must be specified when calling this method.", true);
+			ThrowIfEmpty(toPath, "ToPath must be specified when calling this method.", true);
+
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("RENAME", fromPath, url);
+			AddHeader("destination", toPath);
+			await SendCommandAsync(url.K(), 5, "");
+			CheckBooleanResult();
+		}
+
+		public async Task SetReplicationAsync(String filePath, int replication)
+		{
+			ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+			if (replication < 0 || replication > 32767) {
+				throw new ApiException(202,
+				                    "Replication must be a value in the range 0-32767 (inclusive).");
+			}
+
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("SETREPLICATION", filePath, url);
+			if (replication > 0) {
+				AddHeaderInt("replication", replication);
+			}
+
+			await SendCommandAsync(url.K(), 5, "");
+			CheckBooleanResult();
+		}
+
+		public async Task SetOwnerAsync(String path, String owner, String group) {
+			ThrowIfEmpty(path, "Path must be specified when calling this method.", true);
+			if (!(W(owner) == 0 && W(group) == 0)) {
+				TextBuffer2 url = new TextBuffer2();
+				BuildOperationUrl("SETOWNER", path, url);
+				AddHeaderIfValue("owner", owner);
+				AddHeaderIfValue("group", group);
+				await SendCommandAsync(url.K(), 5, "");
+			}
+		}
+
+		public async Task SetPermissionAsync(String path, String permission) {
+			ThrowIfEmpty(path, "Path must be specified when calling this method.", true);
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("SETPERMISSION", path, url);
+			AddHeaderIfValue("permission", permission);
+			await SendCommandAsync(url.K(), 5, "");
+		}
+
+		public async Task SetTimesAsync(String path, long modificationTime, long accessTime) {
+			ThrowIfEmpty(path, "Path must be specified when calling this method.", true);
+			if (!(modificationTime < 0 && accessTime < 0)) {
+				TextBuffer2 url = new TextBuffer2();
+				BuildOperationUrl("SETTIMES", path, url);
+				if (modificationTime >= 0) {
+					AddHeaderLong("modificationtime", modificationTime);
+				}
+				if (accessTime >= 0) {
+					AddHeaderLong("accesstime", accessTime);
+				}
+				await SendCommandAsync(url.K(), 5, "");
+			}
+		}
+
+		public async Task<bool> TruncateAsync(String filePath, long newSize) {
+			ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
+			if (newSize < 0) {
+				throw new ApiException(202,
+				                    "NewSize must be greater than or equal to 0.");
+			}
+
+			TextBuffer2 url = new TextBuffer2();
+			BuildOperationUrl("TRUNCATE", filePath, url);
+			AddHeaderLong("newlength", newSize);
+			await SendCommandAsync(url.K(), 2, "");
+			v("/json/boolean");
+			return v();
+		}
+
+		public async Task<String> PrepareUploadAsync(String newFilePath) {
+			ThrowIfEmpty(newFilePath, "NewFilePath must be specified when calling this method.", true);
+			NormalizePath(newFilePath, ExtraBuffer);
+			await WriteFileAsync(ExtraBuffer.K(), false, true);
+
+			return ExtraBuffer.K();
+		}
+
+		private void BuildOperationUrl(String op, String path, TextBuffer2 url)
+		{
+			TextBuffer2 encodedPath = new TextBuffer2();
+			encodedPath.S(path);
+
+			url.S(basePath.K());
+
+			if (l("/", path, 1) != 0) {
+				url.r('/');
+			}
+
+			url.eO(encodedPath.K());
+
+			url.r("%2F", "/");
+			AddHeader("op", op);
+		}
+
+		private void NormalizePath(String path, TextBuffer2 result) {
+			result.D();
+			if (l("/", path, 1) != 0) {
+				result.r('/');
+			}
+
+			result.v(path);
+
+			if (result.W() > 1 && result.ee("/")) {
+				result.n(0, result.W() - 1);
+			}
+		}
+
+		private async Task OpenStreamAsync(String path) {
+			try
+			{
+				TextBuffer2 url = new TextBuffer2();
+				BuildOperationUrl("OPEN", path, url);
+
+				ResumeIfNeeded(true);
+
+				if (StartByte > 0L) {
+					AddHeaderLong("offset", StartByte);
+				}
+
+				if (readLength > -1L) {
+					AddHeaderLong("length", readLength);
+				}
+
+				BeginTransfer(true);
+				iS(1);
+				await SendRequestAsync2(url.K(), 1, "", false);
+			}
+			finally
+			{
+				FinishTransfer();
+			}
+
+			await StartUploadAsync(contentBuffer, true);
+		}
+
+		private FileStatus FindCachedFileStatus(String path) {
+			for (int index = 0; index < fileStatuses.Count; index++) {
+				FileStatus status = (FileStatus)fileStatuses[index];
+				if (C(path, status.x()) == 0) {
+					return status;
+				}
+			}
+			return null;
+		}
+
+		private async Task EnsureFileStatusAsync(String path, FileStatus status) {
+			FileStatus cached = FindCachedFileStatus(path);
+			if (cached != null) {
+				status.ee(cached);
+				return;
+			}
+
+			await FetchFileStatusAsync(path, status);
+		}
+
+		private async Task GetHomeDirectoryAsync(TextBuffer2 result) {
+			TextBuffer2 url = new TextBuffer2();
+
+			BuildOperationUrl("GETHOMEDIRECTORY", "", url);
+			await SendCommandAsync(url.K(), 1, "");
+			v("/json/Path");
+			result.S(I());
+		}
+
+		protected internal async Task FetchFileStatusAsync(String path, FileStatus status) {
+			TextBuffer2 normalizedPath = new TextBuffer2();
+			TextBuffer2 url;
+
+			NormalizePath(path, normalizedPath);
+			BuildOperationUrl("GETFILESTATUS", normalizedPath.K(), url = new TextBuffer2());
+
+			await SendCommandAsync(url.K(), 1, "");
+			await FillFileStatusAsync("/json/FileStatus", status);
+
+			status.W(normalizedPath.K());
+
+			if (normalizedPath.W() > 1) {
+				int slash = normalizedPath.el('/');
+				if (slash > -1) {
+					normalizedPath.C(slash + 1);
+					status.H(normalizedPath.K());
+				}
+			}
+		}
+
+		private async Task FillContentSummaryAsync(ContentSummary summary) {
+			if (await l("/json/ContentSummary/directoryCount")) {
+				summary.J(Z());
+			}
+
+			if (await l("/json/ContentSummary/fileCount")) {
+				summary.C(Z());
+			}
+
+			if (await l("/json/ContentSummary/quota")) {
+				summary.q(Z());
+			}
+
+			if (await l("/json/ContentSummary/length")) {
+				summary.D(Z());
+			}
+
+			if (await l("/json/ContentSummary/spaceQuota")) {
+				summary.r(Z());
+			}
+
+			if (await l("/json/ContentSummary/spaceConsumed")) {
+				summary.e(Z());
+			}
+
+			String typeQuotaPath = "/json/ContentSummary/typeQuota";
+			if (await l(typeQuotaPath))
+			{
+				int count = C();
+				int index = 1;
+				while (index <= count)
+				{
+					TextBuffer2 item = new TextBuffer2();
+					X(typeQuotaPath, index);
+					item.S(I());
+					q(typeQuotaPath, index, "/quota");
+					long quota = Z();
+					q(typeQuotaPath, index, "/consumed");
+					long consumed = Z();
+
+					summary.R(quota, item.K(), consumed);
+
+					item = null;
+					index++;
+				}
+			}
+		}
+
+		private async Task ListStatusesAsync(String path) {
+			TextBuffer2 parentPath = new TextBuffer2();
+
+			int count;
+			if (l("/", path, 1) != 0) {
+				parentPath.r('/');
+			}
+			parentPath.v(path);
+			if (!parentPath.ee("/")) {
+				parentPath.r('/');
+			}
+
+			v("/json/FileStatuses/FileStatus");
+			count = C();
+
+			TextBuffer2 itemPath = new TextBuffer2();
+
+			int index;
+			for (index = 1; index <= count; index++)
+			{
+				FileStatus status = new FileStatus();
+				itemPath.I("/json/FileStatuses/FileStatus/[%d]", index);
+
+				await FillFileStatusAsync(itemPath.K(), status);
+
+				status.J(parentPath.K());
+				fileStatuses.Add(status);
+				FireResourceList(status.I(), status.x(), status.J(),
+				                 status.v(), status.b(),
+				                 status.K(), status.W(),
+				                 status.a(), status.r(), status.H());
+			}
+		}
+
+		private async Task FillFileStatusAsync(String jsonPath, FileStatus status) {
+			if (await t(jsonPath, "/accessTime")) {
+				status.e(Z());
+			}
+
+			if (await t(jsonPath, "/blockSize")) {
+				status.K(Z());
+			}
+
+			if (await t(jsonPath, "/childrenNum")) {
+				status.p(Z());
+			}
+
+			if (await t(jsonPath, "/group")) {
+				status.C(I());
+			}
+
+			if (await t(jsonPath, "/modificationTime")) {
+				status.T(Z());
+			}
+
+			if (await t(jsonPath, "/pathSuffix")) {
+				TextBuffer2 suffix = new TextBuffer2();
+
+				suffix.S(I());
+				status.H(suffix.K());
+			}
+
+			if (await t(jsonPath, "/owner")) {
+				status.r(I());
+			}
+
+			if (await t(jsonPath, "/permission")) {
+				status.U(I());
+			}
+
+			if (await t(jsonPath, "/replication")) {
+				status.S(g());
+			}
+
+			if (await t(jsonPath, "/length")) {
+				status.q(Z());
+			}
+
+			if (await t(jsonPath, "/symlink")) {
+				status.Z(I());
+			}
+
+			if (await t(jsonPath, "/type")) {
+				if (p("DIRECTORY", I()) == 0) {
+					status.eX(1);
+				}
+				else if (p("SYMLINK", I()) == 0) {
+					status.eX(2);
+				}
+				else {
+					status.eX(0);
+				}
+			}
+		}
+
+		protected internal async Task GetCreateLocationAsync(String path, String op, TextBuffer2 location) {
+			int method = 2;
+			if (C(op, "CREATE") == 0)
+				method = 5;
+			else if (C(op, "OPEN") == 0)
+				method = 1;
+
+			BuildOperationUrl(op, path, location);
+			if (C(op, "CREATE") == 0) {
+				AddHeader("overwrite", (Overwrite ? "true" : "false"));
+				AddHeaderIfValue("permission", createPermission.K());
+			}
+			AddHeader("noredirect", "true");
+			await SendCommandAsync(location.K(), method, "");
+
+			bool found = await c("/json/Location", location);
+			if (!found || location.W() == 0) {
+				throw new ApiException(600, "Server didn't redirect to a data node.");
+			}
+		}
+
+		private async Task WriteFileAsync(String path, bool append, bool allowEncryption) {
+			ValidateLocalFileReadable();
+
+			TextBuffer2 tempPath = new TextBuffer2();
+			bool tempCreated = false;
+			long size = GetUploadSize(contentBuffer);
+			if (allowEncryption && (size > 0L || UploadStream != null) && IsEncryptionConfigured())
+			{
+				GenerateTempPath(tempPath);
+				await ProcessFileAsync(tempPath.K(), true, contentBuffer, UploadStream);
+				tempCreated = true;
+				size = GetFileSize(tempPath.K());
+			}
+			
+			try
+			{
+				LogRequestResponse = true;
+				TextBuffer2 location = new TextBuffer2();
+				ClearLogs();
+				await GetCreateLocationAsync(path, (append ? "APPEND" : "CREATE"), location);
+
+				bool sendBuffer = await CanSkipUploadAsync(tempPath.K());
+
+				int method = (append ? 2 : 5);
+				useLocationUrl = true;
+				BeginNestedProgress(size);
+				if (sendBuffer) {
+					await WriteBytesAsync(location.K(), method, contentBuffer.b(), contentBuffer.r(), true);
+				} else {
+					await SendCommandAsync(location.K(), method, "");
+				}
+			}
+			finally
+			{
+				LogRequestResponse = false;
+				EndProgress();
+				if (tempCreated)
+					DeleteFileQuietly(tempPath.K());
+
+				ResetTransfer();
+			}
+		}
+
+		private void CheckBooleanResult() {
+			v("/json/boolean");
+			if (!v()) {
+				throw new ApiException(600, "The operation failed for an unspecified reason (the server returned 'false')");
+			}
+		}
+
+		private void ApplyAuthMechanism() {
+			if (authMechanism == 0 || authMechanism == 1) {
+				ig(3);
+			}
+			else if (authMechanism == 5) {
+				ig(6);
+				base.GB(userName.K());
+			}
+			else {
+				if (authMechanism == 2) {
+					ig(0);
+				}
+				else if (authMechanism == 3) {
+					ig(4);
+				}
+				else if (authMechanism == 4) {
+					ig(5);
+				}
+				else {
+					throw new ApiException(202, "Unknown AuthMechanism.");
+				}
+				base.ir(servicePrincipal.K());
+				base.@in(password.K());
+			}
+		}
+
+		private void AddRequestParams(bool skipExisting) {
+			for (int index = 0; index < requestParams.Count; index++) {
+				QueryParam param = (QueryParam)requestParams[index];
+				if (skipExisting && ContainsHeader(AdditionalHeaders, param.x())) {
+					continue;
+				}
+				AddHeader(param.x(), param.I());
+			}
+		}
+
+		private void BuildRequestUrl(String url, TextBuffer2 result) {
+			result.S(url);
+			result.I();
+			if (useLocationUrl)
+				return;
+
+			if (authMechanism == 1 && servicePrincipal.W() > 0) {
+				AddHeader("user.name", servicePrincipal.K());
+			}
+			this.AddRequestParams(false);
+
+			int queryStart = result.eM('?');
+			if (queryStart > -1) {
+				StringList2 pairs = new StringList2();
+				ParseValues(result.ek(queryStart + 1), "&", pairs);
+				result.n(0, queryStart);
+				TextBuffer2 name = new TextBuffer2();
+				TextBuffer2 value = new TextBuffer2();
+				for (int index = 0; index < pairs.U(); index++) {
+					name.S(pairs.U(index));
+					int equals = name.eM('=');
+					if (equals < 0 || equals >= name.W() - 1) {
+						value.D();
+					}
+					else if (equals > 0) {
+						value.S(name.ek(equals + 1));
+						name.n(0, equals);
+					}
+					else {
+						continue;
+					}
+					AddHeader(name.K(), value.K());
+				}
+			}
+
+			for (int index = 0; index < AdditionalHeaders.Count; index++) {
+				QueryParam param = (QueryParam)AdditionalHeaders[index];
+				result.r(index > 0 ? '&' : '?');
+				result.eO(param.x());
+				result.r('=');
+				result.eO(param.I());
+			}
+		}
+
+		protected internal override async Task WriteBytesAsync(String url, int method, Byte[] data, int length, bool retry) {
+			if (length < 0)
+				length = data.Length;
+
+			TextBuffer2 requestUrl = new TextBuffer2();
+			try
+			{
+				BuildRequestUrl(url, requestUrl);
+				await J(StringUtil2.VS(requestUrl.K()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+
+				base.LW(requestUrl.K());
+				x(data, 0, length);
+				await SendWithRetryAsync(method, retry);
+			}
+			finally
+			{
+				if (!LogRequestResponse)
+					ClearLogs();
+				LogTransfer();
+				ResetTransfer();
+			}
+		}
+
+		protected internal override void ResetTransfer() {
+			useLocationUrl = false;
+			iS(0);
+			base.ResetTransfer();
+		}
+
+		protected internal override async Task HandleRemoteErrorAsync(TextBuffer2 response) {
+			TextBuffer2 message = new TextBuffer2();
+			r();
+
+			try
+			{
+				due.p(response.K());
+				await due.LP();
+				due.C("/json/RemoteException/exception");
+				message.I("Server Error [%s]", I());
+				if (await l("/json/RemoteException/message")) {
+					message.v(": ");
+					message.v(I());
+				}
+			}
+			catch (Exception)
+			{
+				message.n(response.r());
+			}
+
+			if (message.eJ("SecurityException") || message.eJ("AccessControlException")) {
+				throw new ApiException(603, message.K());
+			}
+			throw new ApiException(600, message.K());
+		}
+
+		public void FireResourceList(String name, String path, int resourceType, long size, long modifiedTime, long accessedTime, String owner, String group, String permission, int replication) {
+			if (listener != null) {
+				listener.FireResourceList(name, path, resourceType, size, modifiedTime, accessedTime, owner, group, permission, replication);
+			}
+		}
+	}
+}

@@ -1,0 +1,1381 @@
+using System;
+using System.Threading.Tasks;
+using System.IO;
+using System.IO.Compression;
+
+namespace CloudStorage
+{
+    internal sealed class ContentDecoder
+    {
+        public void Reset()
+        {
+            inflater = null;
+            deflateBuffer = null;
+            gzipHeader = null;
+            if (output != null) { output.x(); }
+            encoding = null;
+            compressedStream = null;
+            zlibHeader = null;
+        }
+
+        public bool IsRawDeflate()
+        {
+            return rawDeflate;
+        }
+
+        public void SetRawDeflate(bool value)
+        {
+            rawDeflate = value;
+        }
+
+        public String GetEncoding()
+        {
+            return encoding;
+        }
+
+        public void SetEncoding(String value)
+        {
+            if (!(value.Equals("gzip") || value.Equals("deflate"))) { return; }
+            gzipHeader = (value.Equals("gzip") ? new ByteBuffer3() : null);
+            zlibHeader = (value.Equals("deflate") ? new ByteBuffer3() : null);
+            if (chunk == null) { chunk = new byte[65536]; }
+            if (output == null) { output = new ByteBuffer3(65536); } else { output.x(); }
+            if (rawDeflate)
+            {
+                deflateBuffer = new DeflateBuffer();
+            }
+            else
+            {
+                inflater = new ZlibInflater();
+            }
+            encoding = value;
+        }
+
+        public bool TryDecode(byte[] data, int offset, int count)
+        {
+            int read;
+            if (gzipHeader != null)
+            {
+                gzipHeader.C(data, offset, count);
+                /*
+                GZIP header:
+                */
+                int pos = 0;
+                byte[] header = gzipHeader.M();
+                if (pos + 3 > header.Length) { return false; }
+                /*
+                check magic header:
+                */
+                bool invalid;
+                if (header[pos++] == 31 && header[pos++] == 139)
+                    invalid = !(header[pos++] == 8);
+                else
+                    invalid = true;
+                if (invalid)
+                {
+                    throw new ApiException(102, "The GZIP header is invalid.");
+                }
+
+                /*
+                check flags:
+                */
+                if (pos + 7 > header.Length) { return false; }
+                int flags = header[pos++];
+                if ((flags & 224) != 0)
+                {
+                    throw new ApiException(102, "The GZIP header is invalid.");
+                }
+
+                // just skip mod time:
+                pos += 4;
+
+                // skip xtra flags:
+
+                pos++;
+                //skip OS type flags
+                pos++;
+
+                // do we have an extra ?
+                if ((flags & 4) != 0)
+                {
+                    if (pos + 2 > header.Length) { return false; }
+                    int value = header[pos++];
+                    if (value == -1)
+                    {
+                        throw new ApiException(102, "The GZIP header is invalid.");
+                    }
+                    int lowByte = (byte)(value & 255);
+
+                    // read second size byte:
+                    value = header[pos++];
+                    if (value == -1)
+                    {
+                        throw new ApiException(102, "The GZIP header is invalid.");
+                    }
+                    int highByte = (byte)(value & 255);
+                    int extraLength = lowByte + (highByte << 8);
+                    
+                    if (pos + extraLength > header.Length) { return false; }
+
+                    // skip extra block of specified size:
+                    for (int index = 0; index < extraLength; index++) { pos++; }
+                }
+
+                // strip the file name:
+                if ((flags & 8) != 0)
+                {
+                    while (pos < header.Length && header[pos++] != 0)
+                    {
+                    }
+                    if (!(pos < header.Length)) { return false; }
+                }
+
+                // strip the file comment:
+                if ((flags & 16) != 0)
+                {
+                    while (pos < header.Length && header[pos++] != 0)
+                    {
+                    }
+                    if (!(pos < header.Length)) { return false; }
+                }
+
+                // skip the CRC, we don't use it:
+                if ((flags & 2) != 0)
+                {
+                    if (pos + 2 > header.Length) { return false; }
+                    pos++;
+                    pos++;
+                }
+                
+                /*
+                GZIP header stripped, setup properly:
+                */
+                data = StringUtil2.U(header, pos, header.Length - pos);
+                count = data.Length;
+                offset = 0;
+                gzipHeader = null;
+                zlibHeader = null;
+            }
+
+            if (zlibHeader != null)
+            {
+                zlibHeader.C(data, offset, count);
+
+                /*
+                zlib header:
+                */
+                if (zlibHeader.H() < 2) return false;
+                int cmf = zlibHeader.Z(0) & 255;
+                int flg = zlibHeader.Z(1) & 255;
+                if (cmf == 120 && (flg == 1 || flg == 94 || flg == 156 || flg == 218))
+                {
+                    data = zlibHeader.ev(2);
+                }
+                else
+                {
+                    data = zlibHeader.M();
+                }
+                count = data.Length;
+                offset = 0;
+                zlibHeader = null;
+            }
+
+            read = 0;
+
+            output.I();
+
+            if (rawDeflate)
+            {
+                deflateBuffer.Feed(data, offset, count);
+                do
+                {
+                    read = deflateBuffer.ReadInflated(chunk, 0, chunk.Length);
+                    output.C(chunk, 0, read);
+                } while (deflateBuffer.GetAvailable() > 0);
+            }
+            else
+            {
+                inflater.x(data, offset, count);
+                do
+                {
+                    read = inflater.I(chunk, 0, chunk.Length);
+                    output.C(chunk, 0, read);
+                } while (inflater.C() > 0);
+            }
+
+            return true;
+        }
+
+        public byte[] GetDecodedBytes()
+        {
+            return output.C();
+        }
+
+        public int GetDecodedLength()
+        {
+            return output.H();
+        }
+
+        public byte[] GetDecodedBuffer()
+        {
+            return output.M();
+        }
+
+        public bool IsDone()
+        {
+            return done;
+        }
+
+        public void SetDone(bool value)
+        {
+            done = value;
+        }
+
+        public IAuthMethod GetCompressedStream()
+        {
+            return compressedStream;
+        }
+
+        async public Task<IAuthMethod> CompressAsync(byte[] data, IAuthMethod source)
+        {
+            compressedStream = null;
+
+            global::ByteBuffer3 per = new global::ByteBuffer3();
+
+            GZipStream os=new GZipStream(per, CompressionMode.Compress);
+
+            if (data != null && data.Length > 0)
+                await os.WriteAsync(data, 0, data.Length);
+
+            if (source != null)
+            {
+                int i;
+                byte[] buf=new byte[4096];
+                while((i = await source.M(buf, 0, buf.Length))>0)
+                    await os.WriteAsync(buf, 0, i);
+            }
+
+            // proper close of the stream
+            os.Close();
+
+            compressedStream = new BufferInputStream(per.r());
+            return compressedStream;
+        }
+
+        private bool rawDeflate = true;
+        private ZlibInflater inflater = null;
+        private DeflateBuffer deflateBuffer = null;
+        private ByteBuffer3 gzipHeader = null;
+        private ByteBuffer3 output = null;
+        private byte[] chunk = null;
+        private String encoding = null;
+        private IAuthMethod compressedStream = null;
+        private bool done = false;
+        private ByteBuffer3 zlibHeader = null;
+    }
+
+    internal sealed class DeflateBuffer
+    {
+        private MemoryStream input = new MemoryStream();
+
+        private System.IO.Compression.DeflateStream deflate = null;
+
+        private int lastRead = 0;
+
+        public DeflateBuffer()
+        {
+            deflate = new DeflateStream(input, CompressionMode.Decompress);
+        }
+
+        public void Feed(byte[] data, int offset, int count)
+        {
+            input.Write(data, offset, count);
+            input.Seek(-count, SeekOrigin.Current);
+
+            lastRead = count;
+        }
+
+        public int ReadInflated(byte[] buffer, int offset, int count)
+        {
+            lastRead = deflate.Read(buffer, offset, count);
+            return lastRead;
+        }
+
+        public int GetAvailable()
+        {
+            if (lastRead == 0)
+                return 0;
+            else
+                return (int)input.Length;
+        }
+    }
+
+    internal sealed class StateFlag
+    {
+        public bool Signaled = false;
+
+        public StateFlag()
+        {
+        }
+    }
+
+    internal sealed class WriteQueueStream : IAuthMethod
+    {
+        private Object syncRoot;
+
+        private ObjectList2 chunks = new ObjectList2();
+
+        private long queued = 0;
+
+        private bool closed = false;
+
+        private IConnection connection = null;
+
+        private bool started = false;
+
+        public WriteQueueStream(Object syncRoot, IConnection connection)
+        {
+            this.syncRoot = syncRoot;
+            this.connection = connection;
+        }
+
+        public override int ReadByte()
+        {
+            int result;
+            if (chunks.C() <= 0)
+                result = -1;
+            else
+                result = ((byte[])chunks.C(0))[0];
+            return result;
+        }
+
+        public long GetQueuedBytes()
+        {
+            return queued;
+        }
+
+        public override void Write(byte[] buffer, int offset, int count)
+        {
+            lock (syncRoot)
+            {
+                chunks.Add(StringUtil2.U(buffer, offset, count));
+                queued = queued + count;
+            }
+            if (!started)
+            {
+                started = true;
+                new System.Threading.Thread(SendLoop).Start();
+            }
+        }
+
+        public override void Close()
+        {
+            lock (syncRoot)
+            {
+                closed = true;
+            }
+        }
+
+        private void SendLoop()
+        {
+            while (!closed)
+            {
+                lock (syncRoot)
+                {
+                    if (chunks.C() > 0)
+                    {
+                        byte[] chunk = (byte[])chunks.C(0);
+                        chunks.a(0);
+                        queued = queued - chunk.Length;
+                        byte[] sizeLine = StringUtil2.Vu(StringUtil2.Va(chunk.Length) + "\r\n");
+                        connection.d(sizeLine, 0, sizeLine.Length, 1);
+                        connection.d(chunk, 0, chunk.Length, 2);
+                        connection.d(CharsetHolder.awe, 0, 2, 1);
+                    }
+                    else
+                    {
+                        CollectionUtil.n(syncRoot, 20);
+                    }
+                }
+            }
+        }
+    }
+
+    internal sealed class ReadBlockingStream : IAuthMethod
+    {
+        private ObjectList2 chunks = new ObjectList2();
+
+        private long buffered = 0;
+
+        private Object syncRoot = null;
+
+        private bool closed = false;
+
+        private IConnection connection = null;
+
+        private bool started = false;
+
+        public ReadBlockingStream(Object syncRoot, IConnection connection)
+        {
+            this.syncRoot = syncRoot;
+            this.connection = connection;
+        }
+
+        public override void WriteByte(int value)
+        {
+            Write(new byte[] { (byte)(value & 255) }, 0, 1);
+        }
+
+        public override void Write(byte[] buffer, int offset, int count)
+        {
+            lock (syncRoot)
+            {
+                chunks.Add(StringUtil2.U(buffer, offset, count));
+                buffered = buffered + count;
+                while (buffered > 8388608) { CollectionUtil.n(syncRoot, 20); }
+            }
+        }
+
+        public override int Read(byte[] buffer, int offset, int count)
+        {
+            int total = 0;
+
+            if (!started)
+            {
+                started = true;
+                new System.Threading.Thread(PumpLoop).Start();
+            }
+
+            lock (syncRoot)
+            {
+                while (!closed && total < count)
+                {
+                    if (chunks.C() > 0)
+                    {
+                        byte[] chunk = (byte[])chunks.C(0);
+                        int remaining = count - total;
+                        if (!(chunk.Length > remaining))
+                        {
+                            chunks.a(0);
+                            MonotonicClock.g(chunk, 0, buffer, offset, chunk.Length);
+                            total += chunk.Length;
+                            offset += chunk.Length;
+                        }
+                        else
+                        {
+                            MonotonicClock.g(chunk, 0, buffer, offset, remaining);
+                            total += remaining;
+                            offset += remaining;
+                            chunks.v(StringUtil2.U(chunk, remaining, chunk.Length - remaining), 0);
+                        }
+                    }
+                    else
+                    {
+                        CollectionUtil.n(syncRoot, 20);
+                        connection.GG();
+                    }
+                }
+            }
+
+            buffered = buffered - total;
+
+            return total;
+        }
+
+        public override void Close()
+        {
+            lock (syncRoot)
+            {
+                closed = true;
+            }
+        }
+
+        private void PumpLoop()
+        {
+            while (!closed)
+            {
+                lock (syncRoot)
+                {
+                    if (buffered < 8388608)
+                        connection.GG();
+                    CollectionUtil.n(syncRoot, 20);
+                }
+            }
+        }
+    }
+
+    internal class Http2Frame
+    {
+        public int GetLength()
+        {
+            return length;
+        }
+
+        public new int GetType()
+        {
+            return type;
+        }
+
+        public int GetFlags()
+        {
+            return flags;
+        }
+
+        public int GetStreamId()
+        {
+            return streamId;
+        }
+
+        public byte[] GetPayload()
+        {
+            return payload;
+        }
+
+        public void SetType(int value)
+        {
+            type = value;
+        }
+
+        public void SetFlags(int value)
+        {
+            flags = value;
+        }
+
+        public void SetStreamId(int value)
+        {
+            streamId = value;
+        }
+
+        public void SetPayload(byte[] value)
+        {
+            payload = value;
+        }
+
+        public virtual byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.ff(0);
+            writer.H((byte)type);
+            writer.H((byte)flags);
+            writer.fE(streamId);
+            if (payload != null) writer.M(payload);
+            writer.S(0, payload == null ? 0 : payload.Length);
+            return writer.l();
+        }
+
+        public virtual void Deserialize(byte[] data)
+        {
+            ByteReader reader = new ByteReader(data);
+            length = reader.r();
+            type = reader.n() & 255;
+            flags = reader.n() & 255;
+            streamId = reader.p();
+            payload = reader.fj(length);
+        }
+
+        private int length = 0;
+        private int type = 0;
+        private int flags = 0;
+        private int streamId = 0;
+        private byte[] payload = null;
+    }
+
+    internal sealed class DataFrame : Http2Frame
+    {
+        public void SetData(byte[] buffer, int offset, int count)
+        {
+            data = new byte[count];
+            if (count > 0)
+            {
+                System.Array.Copy(buffer, offset, data, 0, count);
+            }
+        }
+
+        public int GetPadLength()
+        {
+            return padLength;
+        }
+
+        public new byte[] GetPayload()
+        {
+            return data;
+        }
+
+        public bool HasPadding()
+        {
+            return (GetFlags() & 1) == 1;
+        }
+
+        public void SetEndStream()
+        {
+            SetFlags(GetFlags() | 1);
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            if (padLength > 0)
+            {
+                writer.H((byte)padLength);
+                SetFlags(GetFlags() | 8);
+            }
+            writer.M(data);
+            if (padLength > 0)
+                writer.M(new byte[padLength]);
+            SetType(0);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(base.GetPayload());
+            int dataLength = GetLength();
+            if ((GetFlags() & 8) == 8)
+            {
+                padLength = reader.n() & 255;
+                dataLength = dataLength - 1 - padLength;
+                if (!(GetPadLength() < GetLength()))
+                {
+                    throw new ApiException(1, "PROTOCOL_ERROR: Receive Data Frame with PadLength " + GetPadLength().ToString() + " more than dataLen " + dataLength.ToString() + ".");
+                }
+            }
+            data = reader.fj(dataLength);
+        }
+
+        private int padLength = 0;
+        private byte[] data = null;
+    }
+
+    internal sealed class HeadersFrame : Http2Frame
+    {
+        public void SetUseHuffman(bool value)
+        {
+            useHuffman = value;
+        }
+
+        public ObjectList2 GetHeaders()
+        {
+            return headers;
+        }
+
+        public bool IsEndStream()
+        {
+            return (GetFlags() & 1) == 1;
+        }
+
+        public bool IsEndHeaders()
+        {
+            return (GetFlags() & 4) == 4;
+        }
+
+        public bool HasPriority()
+        {
+            return (GetFlags() & 32) == 32;
+        }
+
+        public void SetEndStream()
+        {
+            SetFlags(GetFlags() | 1);
+        }
+
+        public void SetEndHeaders()
+        {
+            SetFlags(GetFlags() | 4);
+        }
+
+        private bool useHuffman = true;
+        private int padLength = 0;
+        private int weight = 0;
+        private int streamDependency = 0;
+        private ObjectList2 headers = new ObjectList2();
+        private ConnectionContext context = null;
+
+        public HeadersFrame(ConnectionContext context)
+        {
+            this.context = context;
+        }
+
+        public static bool IsForbiddenHeader(string name, string value)
+        {
+            for (int index = 0; index < forbiddenHeaders.Length; index++)
+            {
+                if (StringUtil2.my(name, forbiddenHeaders[index]))
+                {
+                    return true;
+                }
+                if (StringUtil2.my(name, "te") && !StringUtil2.my(value, "trailers"))
+                {
+                    return true;
+                }
+            }
+            return false;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            if (padLength > 0)
+            {
+                writer.q(padLength);
+                SetFlags(GetFlags() | 8);
+            }
+            if (HasPriority())
+            {
+                writer.fE(streamDependency);
+                writer.q(weight);
+            }
+            writer.M(EncodeHeaders(useHuffman, context.gai, context.Y().g(), context.Y().T()));
+            if (padLength > 0)
+            {
+                writer.M(new byte[padLength]);
+            }
+            SetType(1);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            if ((GetFlags() & 8) == 8)
+            {
+                padLength = reader.n() & 255;
+                if (!(padLength < GetLength()))
+                {
+                    throw new ApiException(1, "PROTOCOL_ERROR: Received HeadersFrame has padLength greater than dataLength");
+                }
+            }
+            if (HasPriority())
+            {
+                streamDependency = reader.p();
+                weight = reader.n() & 255;
+            }
+            byte[] block = reader.J();
+            headers = DecodeHeaders(block, 0, block.Length - padLength, context);
+        }
+
+        public static byte[] EncodeInteger(int value, int prefixBits)
+        {
+            ByteBuffer2 buffer = new ByteBuffer2();
+            int max = (1 << prefixBits) - 1;
+            if (value < max)
+            {
+                buffer.T((byte)(value & 255));
+            }
+            else
+            {
+                buffer.T((byte)(max & 255));
+                value -= max;
+                while (value >= 128)
+                {
+                    buffer.T((byte)(value % 128 + 128 & 255));
+                    value = value / 128;
+                }
+                buffer.T((byte)(value & 255));
+            }
+            return buffer.b();
+        }
+
+        public static int DecodeInteger(ByteReader reader, int prefixBits)
+        {
+            int max = (1 << prefixBits) - 1;
+            int value = reader.n() & 255 & max;
+            if (value < max)
+                return value;
+            else
+            {
+                int shift = 0;
+                int next;
+                do
+                {
+                    next = reader.n() & 255;
+                    value += (next & 127) * (1 << shift);
+                    shift += 7;
+                } while ((next & 128) == 128);
+                return value;
+            }
+        }
+
+        public static byte[] EncodeHeaders(bool huffman, ObjectList2 headers, HeaderTable table, string neverIndexedNames)
+        {
+            string[] names = neverIndexedNames.Length > 0 ? StringUtil2.x(neverIndexedNames, ",", true) : new string[0];
+            ByteReader output = new ByteReader();
+            for (int index = 0; index < headers.Count; index++)
+            {
+                bool neverIndex = false;
+                string name = ((HeaderField)headers[index]).b().ToLower(System.Globalization.CultureInfo.InvariantCulture);
+                string value = ((HeaderField)headers[index]).n();
+                int tableIndex;
+                for (int j = 0; j < names.Length; j++)
+                {
+                    if (StringUtil2.my(name, names[j]))
+                    {
+                        neverIndex = true;
+                        break;
+                    }
+                }
+                tableIndex = table.v(new HeaderField(name, value));
+                if (tableIndex != -1)
+                {
+                    byte[] prefix = EncodeInteger(tableIndex, 7);
+                    prefix[0] |= 128;
+                    output.M(prefix);
+                }
+                else
+                {
+                    tableIndex = table.I(name);
+                    if (tableIndex != -1)
+                    {
+                        byte[] prefix = null;
+                        if (neverIndex)
+                        {
+                            prefix = EncodeInteger(tableIndex, 4);
+                            prefix[0] &= 15;
+                        }
+                        else
+                        {
+                            prefix = EncodeInteger(tableIndex, 6);
+                            prefix[0] |= 64;
+                        }
+                        output.M(prefix);
+                    }
+                    else
+                    {
+                        if (neverIndex)
+                            output.H((byte)0);
+                        else
+                            output.H((byte)64);
+
+                        if (huffman)
+                        {
+                            byte[] encoded = HuffmanCoder.C(name);
+                            int length = encoded.Length;
+                            byte[] prefix = EncodeInteger(length, 7);
+                            prefix[0] |= 128;
+                            output.M(prefix);
+                            output.c(encoded, 0, length);
+                        }
+                        else
+                        {
+                            byte[] prefix = EncodeInteger(name.Length, 7);
+                            output.M(prefix);
+                            output.M(StringUtil2.Vf(name));
+                        }
+                    }
+
+                    if (huffman)
+                    {
+                        byte[] encoded = HuffmanCoder.C(value);
+                        int length = encoded.Length;
+                        byte[] prefix = EncodeInteger(length, 7);
+                        prefix[0] |= 128;
+                        output.M(prefix);
+                        output.c(encoded, 0, length);
+                    }
+                    else
+                    {
+                        byte[] prefix = EncodeInteger(value.Length, 7);
+                        output.M(prefix);
+                        output.M(StringUtil2.Vf(value));
+                    }
+
+                    if (!neverIndex)
+                    {
+                        table.e(name, value);
+                        table.l(4096);
+                    }
+                }
+            }
+            return output.l();
+        }
+
+        private static string ReadString(ByteReader reader)
+        {
+            int first = reader.l(reader.e());
+            bool huffman = (first & 128) == 128;
+            int length = DecodeInteger(reader, 7);
+            if (huffman)
+                return HuffmanCoder.q(reader.fj(length));
+            else
+                return StringUtil2.Vm(reader.fj(length));
+        }
+
+        public static ObjectList2 DecodeHeaders(byte[] block, int offset, int end, ConnectionContext context)
+        {
+            HeaderTable table = context.Y().v();
+            ObjectList2 result = new ObjectList2();
+            ByteReader reader = new ByteReader(block);
+            while (reader.e() + offset < end)
+            {
+                int index = 0;
+                string name = "", value = "";
+                int first = reader.l(reader.e());
+                if ((first & 128) == 128)
+                {
+                    index = DecodeInteger(reader, 7);
+                    name = table.C(index).b();
+                    value = table.C(index).n();
+                }
+                else if ((first & 64) == 64)
+                {
+                    if (first != 64)
+                    {
+                        index = DecodeInteger(reader, 6);
+                        name = table.C(index).b();
+                    }
+                    else
+                    {
+                        reader.n();
+                        name = ReadString(reader);
+                    }
+                    value = ReadString(reader);
+                    table.e(name, value);
+                    table.l(context.Y().S());
+                }
+                else if ((first & 48) == 16)
+                {
+                    if (first != 16)
+                    {
+                        index = DecodeInteger(reader, 4);
+                        name = table.C(index).b();
+                    }
+                    else
+                    {
+                        reader.n();
+                        name = ReadString(reader);
+                    }
+                    value = ReadString(reader);
+                }
+                else if ((first & 15) == first)
+                {
+                    if (first != 0)
+                    {
+                        index = DecodeInteger(reader, 4);
+                        name = table.C(index).b();
+                    }
+                    else
+                    {
+                        reader.n();
+                        name = ReadString(reader);
+                    }
+                    value = ReadString(reader);
+                }
+                else if ((first & 32) == 32)
+                {
+                    int size = DecodeInteger(reader, 5);
+                    context.Y().U(size);
+                    table.l(size);
+                    context.Y().T("HTTP/2 Headers frame received. SETTINGS_HEADER_TABLE_SIZE : " + size.ToString() + ".", "Info");
+                    continue;
+                }
+                result.Add(new HeaderField(name, value));
+            }
+            return result;
+        }
+
+        private static string[] forbiddenHeaders = new string[] { "connection", "keep-alive", "proxy-connection", "transfer-encoding", "upgrade" };
+    }
+
+    internal sealed class PriorityFrame : Http2Frame
+    {
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.fE(streamDependency);
+            writer.H((byte)weight);
+            SetType(2);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            streamDependency = reader.p();
+            weight = reader.n() & 255;
+        }
+
+        private int streamDependency = 0;
+        private int weight = 0;
+    }
+
+    internal sealed class RstStreamFrame : Http2Frame
+    {
+        public void SetErrorCode(int value)
+        {
+            errorCode = value;
+        }
+
+        public int GetErrorCode()
+        {
+            return errorCode;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.fE(errorCode);
+            SetType(3);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            errorCode = reader.p();
+        }
+
+        private int errorCode = 0;
+    }
+
+    internal sealed class SettingsFrame : Http2Frame
+    {
+        public int GetHeaderTableSize()
+        {
+            return headerTableSize;
+        }
+
+        public int GetEnablePush()
+        {
+            return enablePush;
+        }
+
+        public int GetMaxConcurrentStreams()
+        {
+            return maxConcurrentStreams;
+        }
+
+        public int GetInitialWindowSize()
+        {
+            return initialWindowSize;
+        }
+
+        public new int GetFlags()
+        {
+            return maxFrameSize;
+        }
+
+        public int GetMaxHeaderListSize()
+        {
+            return maxHeaderListSize;
+        }
+
+        public new void SetStreamId(int value)
+        {
+            maxConcurrentStreams = value;
+        }
+
+        public void SetInitialWindowSize(int value)
+        {
+            initialWindowSize = value;
+        }
+
+        public bool HasAck()
+        {
+            return (base.GetFlags() & 1) == 1;
+        }
+
+        public new void GetType()
+        {
+            SetFlags(base.GetFlags() | 1);
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            if (headerTableSize != -1)
+            {
+                writer.D(1);
+                writer.fE(headerTableSize);
+            }
+            if (enablePush != -1)
+            {
+                writer.D(2);
+                writer.fE(enablePush);
+            }
+            if (maxConcurrentStreams != -1)
+            {
+                writer.D(3);
+                writer.fE(maxConcurrentStreams);
+            }
+            if (initialWindowSize != -1)
+            {
+                writer.D(4);
+                writer.fE(initialWindowSize);
+            }
+            if (maxFrameSize != -1)
+            {
+                writer.D(5);
+                writer.fE(maxFrameSize);
+            }
+            if (maxHeaderListSize != -1)
+            {
+                writer.D(6);
+                writer.fE(maxHeaderListSize);
+            }
+            SetType(4);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            while (reader.a() > 0)
+            {
+                int id = reader.b();
+                switch (id)
+                {
+                    case 1:
+                        headerTableSize = reader.p();
+                        break;
+                    case 2:
+                        enablePush = reader.p();
+                        break;
+                    case 3:
+                        maxConcurrentStreams = reader.p();
+                        break;
+                    case 4:
+                        initialWindowSize = reader.p();
+                        break;
+                    case 5:
+                        maxFrameSize = reader.p();
+                        break;
+                    case 6:
+                        maxHeaderListSize = reader.p();
+                        break;
+                    default:
+                        reader.p();
+                        break;
+                }
+            }
+        }
+
+        private int headerTableSize = -1;
+        private int enablePush = -1;
+        private int maxConcurrentStreams = -1;
+        private int initialWindowSize = -1;
+        private int maxFrameSize = -1;
+        private int maxHeaderListSize = -1;
+    }
+
+    internal sealed class PushPromiseFrame : Http2Frame
+    {
+        public new ObjectList2 GetFlags()
+        {
+            return headers;
+        }
+
+        public new bool GetType()
+        {
+            return (base.GetFlags() & 4) == 4;
+        }
+
+        private int padLength = 0;
+        private int promisedStreamId = 0;
+        private byte[] headerBlock = null;
+        private ObjectList2 headers = new ObjectList2();
+        private ConnectionContext context = null;
+
+        public PushPromiseFrame(ConnectionContext context)
+        {
+            this.context = context;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            if (padLength > 0)
+            {
+                writer.q(padLength);
+                SetFlags(base.GetFlags() | 8);
+            }
+            writer.fE(promisedStreamId);
+            writer.M(headerBlock);
+            if (padLength > 0)
+            {
+                writer.M(new byte[padLength]);
+            }
+            SetType(5);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            int length = GetLength();
+            if ((base.GetFlags() & 8) == 8)
+            {
+                padLength = reader.n() & 255;
+                length = length - 1 - padLength;
+            }
+            promisedStreamId = reader.p();
+            headerBlock = reader.fj(length - 4);
+            headers = HeadersFrame.DecodeHeaders(headerBlock, 0, headerBlock.Length - padLength, context);
+        }
+    }
+
+    internal sealed class PingFrame : Http2Frame
+    {
+        public void SetOpaqueData(byte[] value)
+        {
+            opaqueData = value;
+        }
+
+        public byte[] GetOpaqueData()
+        {
+            return opaqueData;
+        }
+
+        public bool IsAck()
+        {
+            return (GetFlags() & 1) == 1;
+        }
+
+        public void SetAck()
+        {
+            SetFlags(GetFlags() | 1);
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.M(opaqueData);
+            SetType(6);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            opaqueData = reader.J();
+        }
+
+        private byte[] opaqueData = null;
+    }
+
+    internal sealed class GoAwayFrame : Http2Frame
+    {
+        public int GetLastStreamId()
+        {
+            return lastStreamId;
+        }
+
+        public int GetErrorCode()
+        {
+            return errorCode;
+        }
+
+        public byte[] GetDebugData()
+        {
+            return debugData;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.fE(lastStreamId);
+            writer.fE(errorCode);
+            if (debugData != null)
+                writer.M(debugData);
+            SetType(7);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            lastStreamId = reader.p();
+            errorCode = reader.p();
+            if (reader.a() > 0)
+                debugData = reader.J();
+        }
+
+        private int lastStreamId = 0;
+        private int errorCode = 0;
+        private byte[] debugData = null;
+    }
+
+    internal sealed class WindowUpdateFrame : Http2Frame
+    {
+        public void SetWindowSizeIncrement(int value)
+        {
+            windowSizeIncrement = value;
+        }
+
+        public int GetWindowSizeIncrement()
+        {
+            return windowSizeIncrement;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.fE(windowSizeIncrement);
+            SetType(8);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            windowSizeIncrement = reader.p();
+        }
+
+        private int windowSizeIncrement = 0;
+    }
+
+    internal sealed class ContinuationFrame : Http2Frame
+    {
+        public ObjectList2 GetHeaders()
+        {
+            return headers;
+        }
+
+        public bool HasEndHeaders()
+        {
+            return (GetFlags() & 4) == 4;
+        }
+
+        private byte[] headerBlock = null;
+        private ObjectList2 headers = new ObjectList2();
+        private ConnectionContext context = null;
+
+        public ContinuationFrame(ConnectionContext context)
+        {
+            this.context = context;
+        }
+
+        public override byte[] Serialize()
+        {
+            ByteReader writer = new ByteReader();
+            writer.M(headerBlock);
+            SetType(9);
+            SetPayload(writer.l());
+            return base.Serialize();
+        }
+
+        public override void Deserialize(byte[] frame)
+        {
+            base.Deserialize(frame);
+            ByteReader reader = new ByteReader(GetPayload());
+            headerBlock = reader.J();
+            headers = HeadersFrame.DecodeHeaders(headerBlock, 0, GetLength(), context);
+        }
+    }
+}

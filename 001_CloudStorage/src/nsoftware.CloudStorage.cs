@@ -1,0 +1,932 @@
+namespace CloudStorage {
+    internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient {
+        private bool busy;
+        private bool pendingAuthorization;
+        private bool legacyMode;
+        private UploadState requestOptions = new UploadState();
+        private int createLinkVisibility;
+        private int downloadType;
+        private bool includeMediaInfo;
+        private bool includeNonDownloadable;
+        private int listRevisionsMode;
+        private int maxResults;
+        private int maxRevisionResults;
+        private int maxSearchResults;
+        private bool includeDeleted;
+        private bool includeExplicitShared;
+        private bool includePropertyGroups;
+        private bool deleteEnabled;
+        private int searchMode;
+        private bool overwriteEnabled;
+        private int thumbnailFormat;
+        private int thumbnailMode;
+        private int thumbnailSize;
+        private ObjectList2 searchFilters = new ObjectList2();
+        private ObjectList2 previewEntries = new ObjectList2();
+        private ObjectList2 tagList = new ObjectList2();
+        private TextBuffer2 accessToken = new TextBuffer2();
+        private TextBuffer2 filePath = new TextBuffer2();
+        private TextBuffer2 workBuffer = new TextBuffer2();
+        private TextBuffer2 tokenBuffer = new TextBuffer2();
+        private TextBuffer2 cursor = new TextBuffer2();
+        private TextBuffer2 revisionId = new TextBuffer2();
+        private TextBuffer2 fileId = new TextBuffer2();
+        private ByteBuffer2 content = new ByteBuffer2();
+        private TextBuffer2 searchQuery = new TextBuffer2();
+        private TextBuffer2 folderScope = new TextBuffer2();
+        private TextBuffer2 locale = new TextBuffer2();
+        private TextBuffer2 linkPassword = new TextBuffer2();
+        private TextBuffer2 rootNamespaceId = new TextBuffer2();
+        private TextBuffer2 lastResponse = new TextBuffer2();
+        private TextBuffer2 destinationPath = new TextBuffer2();
+        private OAuthFlow oauthFlow;
+        private bool uploadStarted;
+        private bool uploadFinished;
+        private bool rawRequest;
+        private int selectedIndex;
+        private IDropboxListing listener = null;
+        public DropboxFolderLister(object owner, object context): base(owner, context) {
+            // listener stays null when the owner does not implement IDropboxListing.
+            if (owner is IDropboxListing) listener = (IDropboxListing)owner;
+            // Has to be created before ResetProperties runs below, since the reset ends by calling
+            // into oauthFlow.
+            oauthFlow = new OAuthFlow(null, context, this);
+            oauthFlow.g("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
+            this.ResetProperties();
+        }
+        private void ResetProperties() {
+            busy = false;
+            pendingAuthorization = false;
+            legacyMode = false;
+            createLinkVisibility = 0;
+            downloadType = 0;
+            uploadStarted = false;
+            uploadFinished = false;
+            rawRequest = false;
+            this.includeMediaInfo = false;
+            // Unlike the other include flags, this one defaults to true.
+            this.includeNonDownloadable = true;
+            selectedIndex = -1;
+            listRevisionsMode = 0;
+            // -1 is the default for all three result limits. It is also the only value below 1
+            // that their setters accept.
+            this.maxResults = -1;
+            maxRevisionResults = -1;
+            maxSearchResults = -1;
+            includeDeleted = false;
+            includeExplicitShared = false;
+            includePropertyGroups = false;
+            deleteEnabled = false;
+            searchMode = 0;
+            overwriteEnabled = false;
+            thumbnailFormat = 0;
+            thumbnailMode = 0;
+            // 1 is the default size. FormatThumbnailSize has no case for it and writes it through
+            // its default branch as "w64h64".
+            thumbnailSize = 1;
+            this.LX("application/json");
+            requestOptions.J();
+            filePath.D();
+            workBuffer.D();
+            tokenBuffer.D();
+            cursor.D();
+            revisionId.D();
+            fileId.D();
+            // Lists are cleared in place rather than replaced. This way the lists returned by
+            // GetSearchFilters, GetPreviewEntries and GetTagList stay the ones this client uses
+            // after a reset.
+            searchFilters.Clear();
+            previewEntries.Clear();
+            content.l();
+            searchQuery.D();
+            folderScope.D();
+            locale.D();
+            linkPassword.D();
+            tagList.Clear();
+            rootNamespaceId.D();
+            lastResponse.D();
+            destinationPath.D();
+            accessToken.D();
+            // Sets the same authorize and token endpoints as the constructor, so a reset leaves
+            // the flow pointed at them again.
+            oauthFlow.g("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
+        }
+        /// <summary>
+        /// Returns the live object, not a copy; ResetProperties resets this same instance.
+        /// </summary>
+        public UploadState GetRequestOptions() {
+            return requestOptions;
+        }
+        public override void SetAccessToken(string value) {
+            // The token is kept in a local buffer as well as in the base class. GetAccessToken
+            // reads only the local copy.
+            accessToken.S(value);
+            base.SetAccessToken(value);
+        }
+        public override string GetAccessToken() {
+            return accessToken.K();
+        }
+        public string GetFilePath() {
+            return filePath.K();
+        }
+        public void SetFilePath(string value) {
+            // A file path and a file Id are not held together. Setting a path, when this check
+            // passes, clears any Id first; SetFileId does the reverse.
+            if (this.W(value) > 0 && this.W(GetFileId()) > 0) {
+                SetFileId("");
+            }
+            filePath.S(value);
+        }
+        public int GetCreateLinkVisibility() {
+            return createLinkVisibility;
+        }
+        public void SetCreateLinkVisibility(int value) {
+            // Range 0 to 2. FormatVisibility also names 3 and 4, which this setter never stores.
+            if (value < 0 || value > 2) throw new ApiException(202, "CreateLinkVisibility must be set to 0, 1, or 2.");
+            createLinkVisibility = value;
+        }
+        public int GetDownloadType() {
+            return downloadType;
+        }
+        public void SetDownloadType(int value) {
+            if (value < 0 || value > 2) throw new ApiException(202, "DownloadType must be set to 0, 1, or 2.");
+            downloadType = value;
+        }
+        public string GetRevisionId() {
+            return revisionId.K();
+        }
+        public void SetRevisionId(string value) {
+            // Only a non-empty value is checked. IsRevision needs the "rev:" prefix and at least
+            // one character after it. A rejected value throws and leaves the stored revision
+            // unchanged.
+            if (this.W(value) > 0 && !IsRevision(value)) throw new ApiException(202, "Invalid revision Id, must start with \"rev:\".");
+            revisionId.S(value);
+        }
+        public int GetListRevisionsMode() {
+            return listRevisionsMode;
+        }
+        public void SetListRevisionsMode(int value) {
+            // 0 is accepted here and is the default, yet FormatRevisionsMode throws for it; only 1
+            // and 2 have a string form there.
+            if (value < 0 || value > 2) throw new ApiException(202, "ListRevisionsMode must be set to 0, 1, or 2.");
+            listRevisionsMode = value;
+        }
+        public int GetMaxResults() {
+            return this.maxResults;
+        }
+        public void SetMaxResults(int value) {
+            // Accepted values are -1 and 1 through 2000. For example, 0 and -5 throw, 2000 is kept
+            // and 2001 throws. The field is unchanged whenever the check fails.
+            if (!(value == -1 || value >= 1) || value > 2000) throw new ApiException(202, "Valid values for MaxResults are -1 or 1-2000 (inclusive).");
+            this.maxResults = value;
+        }
+        public int GetMaxRevisionResults() {
+            return maxRevisionResults;
+        }
+        public void SetMaxRevisionResults(int value) {
+            // Same rule as MaxResults, with an upper bound of 100.
+            if (!(value == -1 || value >= 1) || value > 100) throw new ApiException(202, "Valid values for MaxRevisionResults are -1 or 1-100 (inclusive).");
+            maxRevisionResults = value;
+        }
+        public int GetMaxSearchResults() {
+            return maxSearchResults;
+        }
+        public void SetMaxSearchResults(int value) {
+            // Same rule as MaxResults, with an upper bound of 1000.
+            if (!(value == -1 || value >= 1) || value > 1000) throw new ApiException(202, "Valid values for MaxSearchResults are -1 or 1-1000 (inclusive).");
+            maxSearchResults = value;
+        }
+        public string GetFileId() {
+            return fileId.K();
+        }
+        public void SetFileId(string value) {
+            // Mirror of SetFilePath. Here the clearing goes through SetFilePath, so it runs that
+            // setter's own check as well.
+            if (this.W(value) > 0 && this.W(GetFilePath()) > 0) {
+                this.SetFilePath("");
+            }
+            fileId.S(value);
+        }
+        public ObjectList2 GetSearchFilters() {
+            return searchFilters;
+        }
+        public bool IsDeleteEnabled() {
+            return deleteEnabled;
+        }
+        public void SetDeleteEnabled(bool value) {
+            deleteEnabled = value;
+        }
+        public byte[] GetContent() {
+            return content.b();
+        }
+        public void SetContent(byte[] value) {
+            content.I(value);
+        }
+        public string GetSearchQuery() {
+            return searchQuery.K();
+        }
+        public void SetSearchQuery(string value) {
+            searchQuery.S(value);
+        }
+        public ObjectList2 GetPreviewEntries() {
+            return previewEntries;
+        }
+        public string GetFolderScope() {
+            return folderScope.K();
+        }
+        public void SetFolderScope(string value) {
+            folderScope.S(value);
+        }
+        public string GetLocale() {
+            return locale.K();
+        }
+        public void SetLocale(string value) {
+            locale.S(value);
+        }
+        public int GetSearchMode() {
+            return searchMode;
+        }
+        public void SetSearchMode(int value) {
+            if (value < 0 || value > 1) throw new ApiException(202, "SearchMode must be set to 0 or 1.");
+            searchMode = value;
+        }
+        public string GetLinkPassword() {
+            return linkPassword.K();
+        }
+        public void SetLinkPassword(string value) {
+            linkPassword.S(value);
+        }
+        public bool IsOverwriteEnabled() {
+            return overwriteEnabled;
+        }
+        public void SetOverwriteEnabled(bool value) {
+            overwriteEnabled = value;
+        }
+        public string GetRootNamespaceId() {
+            return rootNamespaceId.K();
+        }
+        public void SetRootNamespaceId(string value) {
+            rootNamespaceId.S(value);
+        }
+        public ObjectList2 GetTagList() {
+            return tagList;
+        }
+        public int GetThumbnailFormat() {
+            return thumbnailFormat;
+        }
+        public void SetThumbnailFormat(int value) {
+            if (value < 0 || value > 1) throw new ApiException(202, "ThumbnailFormat must be set to 0 or 1");
+            thumbnailFormat = value;
+        }
+        public int GetThumbnailMode() {
+            return thumbnailMode;
+        }
+        public void SetThumbnailMode(int value) {
+            if (value < 0 || value > 2) throw new ApiException(202, "ThumbnailMode must be set to 0, 1, or 2.");
+            thumbnailMode = value;
+        }
+        public int GetThumbnailSize() {
+            return thumbnailSize;
+        }
+        public void SetThumbnailSize(int value) {
+            // Values 0 through 8 index the sizes in FormatThumbnailSize, from "w32h32" at 0 to
+            // "w2048h1536" at 8.
+            if (value < 0 || value > 8) throw new ApiException(202, "ThumbnailSize must be set to a value in the range 0-8 (inclusive).");
+            thumbnailSize = value;
+        }
+        public string GetDestinationPath() {
+            return destinationPath.K();
+        }
+        public void SetDestinationPath(string value) {
+            destinationPath.S(value);
+        }
+        public OAuthConfig GetAuthSession() {
+            return oauthFlow.H();
+        }
+        public override System.Threading.Tasks.Task AuthorizeAsync() {
+            // Each async entry point builds its state machine by hand. Arguments and Owner are
+            // stored first, and State -1 marks a machine that has not run yet. Start then runs the
+            // machine on the calling thread up to its first pending await. A field assigned after
+            // Start would not be seen by the part Start runs, so every wrapper below keeps this
+            // order.
+            DropboxFolderLister.AuthorizeStateMachine machine = new DropboxFolderLister.AuthorizeStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.AuthorizeStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        protected internal override System.Threading.Tasks.Task<string> ExecuteRequestAsync(CommandRequest request) {
+            DropboxFolderLister.ExecuteRequestStateMachine machine = new DropboxFolderLister.ExecuteRequestStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Request = request;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.ExecuteRequestStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task MoveAsync(string fromPath, string toPath) {
+            DropboxFolderLister.MoveStateMachine machine = new DropboxFolderLister.MoveStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.FromPath = fromPath;
+            machine.ToPath = toPath;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.MoveStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task RevokeTokenAsync() {
+            DropboxFolderLister.RevokeTokenStateMachine machine = new DropboxFolderLister.RevokeTokenStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.RevokeTokenStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<string> GetAuthUrlAsync(string scope, string redirectUri) {
+            DropboxFolderLister.GetAuthUrlStateMachine machine = new DropboxFolderLister.GetAuthUrlStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Scope = scope;
+            machine.RedirectUri = redirectUri;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.GetAuthUrlStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<string> GetMetadataAsync(string path) {
+            DropboxFolderLister.GetMetadataStateMachine machine = new DropboxFolderLister.GetMetadataStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.GetMetadataStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<string> GetThumbnailAsync(string path) {
+            DropboxFolderLister.GetThumbnailStateMachine machine = new DropboxFolderLister.GetThumbnailStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.Owner = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.GetThumbnailStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task DeleteAsync(string path) {
+            DropboxFolderLister.DeleteResourceStateMachine machine = new DropboxFolderLister.DeleteResourceStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.DeleteResourceStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task CreateFolderAsync(string path) {
+            DropboxFolderLister.DownloadResourceStateMachine machine = new DropboxFolderLister.DownloadResourceStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.DownloadResourceStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task GetAccountInfoAsync() {
+            DropboxFolderLister.LoadAccountStateMachine machine = new DropboxFolderLister.LoadAccountStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.LoadAccountStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task CopyAsync(string path) {
+            DropboxFolderLister.GetLatestCursorStateMachine machine = new DropboxFolderLister.GetLatestCursorStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.GetLatestCursorStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task RestoreAsync(string path) {
+            DropboxFolderLister.ListResourceStateMachine machine = new DropboxFolderLister.ListResourceStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.ListResourceStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task SearchAsync(string path) {
+            DropboxFolderLister.FolderRequestStateMachine machine = new DropboxFolderLister.FolderRequestStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.FolderRequestStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task ListFolderAsync(string path) {
+            DropboxFolderLister.FolderOperationStateMachine machine = new DropboxFolderLister.FolderOperationStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.FolderOperationStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task GetSharedLinkAsync(string path) {
+            DropboxFolderLister.FileOperationStateMachine machine = new DropboxFolderLister.FileOperationStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.FileOperationStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task UnshareAsync(string path) {
+            DropboxFolderLister.PendingResourceStateMachine machine = new DropboxFolderLister.PendingResourceStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Client = this;
+            machine.Path = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.PendingResourceStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        public System.Threading.Tasks.Task UploadFileAsync(string fromPath, string toPath) {
+            DropboxFolderLister.CopyResourceRunner runner = new DropboxFolderLister.CopyResourceRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            runner.Owner = this;
+            runner.FromPath = fromPath;
+            runner.ToPath = toPath;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.CopyResourceRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<string> DownloadFileAsync(string revision, string path) {
+            DropboxFolderLister.RevisionLookupRunner runner = new DropboxFolderLister.RevisionLookupRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            runner.Owner = this;
+            runner.Revision = revision;
+            runner.Path = path;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.RevisionLookupRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task GetRevisionsAsync(string url) {
+            DropboxFolderLister.RevokeSharedLinkRunner runner = new DropboxFolderLister.RevokeSharedLinkRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            runner.Owner = this;
+            runner.Url = url;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.RevokeSharedLinkRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task CreateSharedLinkAsync(string folderPath, string token) {
+            DropboxFolderLister.CreateFolderRunner runner = new DropboxFolderLister.CreateFolderRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            runner.Owner = this;
+            runner.FolderPath = folderPath;
+            runner.Token = token;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.CreateFolderRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task SaveFileAsync(string method, string requestPath, string token) {
+            DropboxFolderLister.SendRequestRunner runner = new DropboxFolderLister.SendRequestRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            runner.Owner = this;
+            runner.Method = method;
+            runner.RequestPath = requestPath;
+            runner.AccessToken = token;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.SendRequestRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<string> GetFileLinkAsync(string fileName) {
+            DropboxFolderLister.UploadFileRunner runner = new DropboxFolderLister.UploadFileRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            runner.Owner = this;
+            runner.FileName = fileName;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.UploadFileRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        public System.Threading.Tasks.Task<bool> CheckQuotaAsync(int timeoutSeconds) {
+            DropboxFolderLister.LongPollRunner runner = new DropboxFolderLister.LongPollRunner();
+            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<bool>.Create();
+            runner.Owner = this;
+            runner.TimeoutSeconds = timeoutSeconds;
+            runner.State = -1;
+            runner.Builder.Start<DropboxFolderLister.LongPollRunner>(ref runner);
+            return runner.Builder.Task;
+        }
+        private System.Threading.Tasks.Task CommitUploadSessionAsync(string folderPath, string cursorValue, long sinceTicks, TextBuffer2 buffer) {
+            DropboxFolderLister.CommitUploadSessionMachine machine = new DropboxFolderLister.CommitUploadSessionMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.FolderPath = folderPath;
+            machine.Cursor = cursorValue;
+            machine.SinceTicks = sinceTicks;
+            machine.buffer = buffer;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.CommitUploadSessionMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        /// <summary>
+        /// Turns a path argument into output or throws ApiException 604. A value ending in '/' is
+        /// checked without that last character. It is then accepted as is in four cases, each only
+        /// under its matching flag: it is empty, or it passes IsIdPath, IsId or IsRevision.
+        /// </summary>
+        private void ValidatePath(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) {
+            TextBuffer2 text = new TextBuffer2();
+            text.S(value);
+            if (text.W() > 0 && text.eb(text.W() - 1) == '/') {
+                text.n(0, text.W() - 1);
+            }
+            bool valid = (allowEmpty && text.W() == 0)
+                || (allowIdPath && IsIdPath(text.K()))
+                || (allowId && IsId(text.K()))
+                || (allowRevision && IsRevision(text.K()));
+            if (valid) {
+                output.S(text.K());
+            } else {
+                // The plain-path route is tried only when allowRelative is set and the value is
+                // not empty. A leading '/' is written first when the value lacks one, and the
+                // result has to pass IsValidPath. On failure, output is cleared again so no
+                // half-built path is left in it.
+                if (allowRelative && text.W() > 0) {
+                    if (!(text.eb(0) == '/')) {
+                        output.S("/");
+                    }
+                    output.v(text.K());
+                    if (IsValidPath(output.K())) return;
+                    output.D();
+                }
+                // The message quotes the caller's original value, not the trimmed copy. When the
+                // relative route was not tried, output is left as the caller passed it.
+                text.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
+                throw new ApiException(604, text.K());
+            }
+        }
+        private System.Threading.Tasks.Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
+            DropboxFolderLister.MoveOrCopyMachine machine = new DropboxFolderLister.MoveOrCopyMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.client = this;
+            machine.fromPath = fromPath;
+            machine.toPath = toPath;
+            machine.allowShared = allowShared;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.MoveOrCopyMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task UploadRangeAsync(string path, bool overwrite) {
+            DropboxFolderLister.UploadRangeMachine machine = new DropboxFolderLister.UploadRangeMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.client = this;
+            machine.path = path;
+            machine.overwrite = overwrite;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.UploadRangeMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private UploadPlan FindPreviewEntry(string key) {
+            // An empty key returns null without scanning. Otherwise entries are tried in list
+            // order and the first one the test accepts is returned, so an earlier entry wins over
+            // a later duplicate. Null is returned when none matches.
+            if (this.W(key) == 0) return null; else {
+                for (int index = 0; index < previewEntries.Count; index++) {
+                    UploadPlan entry = (UploadPlan)previewEntries[index];
+                    if (!(((CharsetHolder)this).C(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || ((CharsetHolder)this).C(key, entry.b()) == 0) return entry;
+                }
+                return null;
+            }
+        }
+        private System.Threading.Tasks.Task CacheEntryAsync(string name, UploadPlan entry) {
+            DropboxFolderLister.CacheEntryMachine machine = new DropboxFolderLister.CacheEntryMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.client = this;
+            machine.name = name;
+            machine.entry = entry;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.CacheEntryMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private string BuildQueryUrl(string url, string name, string value) {
+            // The url is returned untouched, and no UrlBuilder is made, when url, name or value is
+            // empty. An empty value therefore adds no parameter.
+            if (!(this.W(url) != 0 && this.W(name) != 0) || this.W(value) == 0) return url; else {
+                UrlBuilder builder = new UrlBuilder(url, name);
+                return builder.D(value);
+            }
+        }
+        private int ParseAccountType(string value) {
+            // "basic" gives 0 and "pro" gives 1. Any other string gives 2, so an unknown type
+            // reads as 2 rather than failing.
+            if (((CharsetHolder)this).C(value, "basic") == 0) return 0; else if (((CharsetHolder)this).C(value, "pro") == 0) return 1; else return 2;
+        }
+        private int ParseVisibility(string value) {
+            // Any string not listed, "shared_folder_only" included, parses to 4. FormatVisibility
+            // writes 4 back as "shared_folder_only".
+            if (((CharsetHolder)this).C(value, "public") == 0) return 0; else if (((CharsetHolder)this).C(value, "team_only") == 0) return 1; else if (((CharsetHolder)this).C(value, "password") == 0) return 2; else if (((CharsetHolder)this).C(value, "team_and_password") == 0) return 3; else return 4;
+        }
+        private void FormatVisibility(int value, TextBuffer2 output) {
+            switch (value) {
+                case 1:
+                    output.S("team_only");
+                    break;
+                case 2:
+                    output.S("password");
+                    break;
+                case 3:
+                    output.S("team_and_password");
+                    break;
+                case 4:
+                    output.S("shared_folder_only");
+                    break;
+                // Covers 0 and every value outside 1 to 4, so an out-of-range number is written as
+                // "public" rather than rejected.
+                default:
+                    output.S("public");
+                    break;
+            }
+        }
+        private void FormatRevisionsMode(int value, TextBuffer2 output) {
+            // Only 1 maps to "path" and 2 to "id". Every other value, 0 included, throws
+            // ApiException 508.
+            if (value == 1) {
+                output.S("path");
+            } else if (value == 2) {
+                output.S("id");
+            } else throw new ApiException(508, "Invalid list revisions mode.");
+        }
+        private void FormatEntryState(int value, TextBuffer2 output) {
+            // 1 is written as "deleted"; every other value, not only 0, is written as "active".
+            if (value == 1) output.S("deleted"); else output.S("active");
+        }
+        protected internal System.Threading.Tasks.Task ProcessEntryAsync(string path, UploadPlan options) {
+            DropboxFolderLister.GetMetadataMachine machine = new DropboxFolderLister.GetMetadataMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.client = this;
+            machine.path = path;
+            machine.options = options;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.GetMetadataMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private void FormatThumbnailFormat(int value, TextBuffer2 output) {
+            // 1 gives "png"; 0, the default, and any other value give "jpeg".
+            if (value == 1) output.S("png"); else output.S("jpeg");
+        }
+        private void FormatThumbnailMode(int value, TextBuffer2 output) {
+            switch (value) {
+                case 1:
+                    output.S("bestfit");
+                    break;
+                case 2:
+                    output.S("fitone_bestfit");
+                    break;
+                // 0, the default, and any value outside 1 and 2 give "strict".
+                default:
+                    output.S("strict");
+                    break;
+            }
+        }
+        private void FormatThumbnailSize(int value, TextBuffer2 output) {
+            switch (value) {
+                case 0:
+                    output.S("w32h32");
+                    break;
+                case 2:
+                    output.S("w128h128");
+                    break;
+                case 3:
+                    output.S("w256h256");
+                    break;
+                case 4:
+                    output.S("w480h320");
+                    break;
+                case 5:
+                    output.S("w640h480");
+                    break;
+                case 6:
+                    output.S("w960h640");
+                    break;
+                case 7:
+                    output.S("w1024h768");
+                    break;
+                case 8:
+                    output.S("w2048h1536");
+                    break;
+                // Reached by 1, the default size, and by any value outside 0 to 8.
+                default:
+                    output.S("w64h64");
+                    break;
+            }
+        }
+        private bool IsValidPath(string value) {
+            int length = this.W(value);
+            // An empty value counts as valid. Otherwise the value must be longer than one
+            // character, so "/" alone fails. It must also begin with "/" and contain "id:"
+            // nowhere, which keeps Id forms off the plain-path route.
+            return length == 0 || length > 1 && l("/", value, 1) == 0 && !value.Contains("id:");
+        }
+        private bool IsIdPath(string value) {
+            // The length test has to run first, because string.IndexOf(char, int) throws when the
+            // start index lies past the end of the string. IndexOf from index 4 returns -1 or a
+            // position of 4 or more, so the last test holds only when a '/' follows the prefix.
+            // For example "id:abc/x" passes, while "id:abc" does not and is left to IsId.
+            return this.W(value) > 6 && l("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
+        }
+        private bool IsId(string value) {
+            // Counterpart of IsIdPath: here the value may contain no '/' at all, so a value passes
+            // at most one of the two tests.
+            return this.W(value) > 3 && l("id:", value, 3) == 0 && value.IndexOf('/') == -1;
+        }
+        private bool IsRevision(string value) {
+            // Used by SetRevisionId and ValidatePath. "rev:" on its own fails the length test.
+            return this.W(value) > 4 && l("rev:", value, 4) == 0;
+        }
+        private System.Threading.Tasks.Task ListFolderInternalAsync(int mode, string path, string query) {
+            DropboxFolderLister.ListFolderMachine machine = new DropboxFolderLister.ListFolderMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Mode = mode;
+            machine.Path = path;
+            machine.Query = query;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.ListFolderMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadAccountInfoAsync(UploadState response) {
+            DropboxFolderLister.AccountInfoStateMachine machine = new DropboxFolderLister.AccountInfoStateMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Response = response;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.AccountInfoStateMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadSpaceAllocationAsync(UploadState sink) {
+            DropboxFolderLister.AllocationStateMachine machine = new DropboxFolderLister.AllocationStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.reader = this;
+            machine.sink = sink;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.AllocationStateMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadEntriesAsync() {
+            DropboxFolderLister.EntriesStateMachine machine = new DropboxFolderLister.EntriesStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.reader = this;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.EntriesStateMachine>(ref machine);
+            return machine.builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadMetadataAsync(string path, UploadPlan entry) {
+            DropboxFolderLister.MetadataLoadMachine machine = new DropboxFolderLister.MetadataLoadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Path = path;
+            machine.Entry = entry;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.MetadataLoadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadSharedLinksAsync() {
+            DropboxFolderLister.SharedLinkListLoader loader = new DropboxFolderLister.SharedLinkListLoader();
+            loader.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            loader.Owner = this;
+            loader.State = -1;
+            loader.Builder.Start<DropboxFolderLister.SharedLinkListLoader>(ref loader);
+            return loader.Builder.Task;
+        }
+        private System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo sink) {
+            DropboxFolderLister.SharedLinkLoader loader = new DropboxFolderLister.SharedLinkLoader();
+            loader.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            loader.Owner = this;
+            loader.Path = path;
+            loader.Sink = sink;
+            loader.State = -1;
+            loader.Builder.Start<DropboxFolderLister.SharedLinkLoader>(ref loader);
+            return loader.Builder.Task;
+        }
+        private System.Threading.Tasks.Task CheckPathAsync(TextBuffer2 source) {
+            DropboxFolderLister.PathCheckMachine machine = new DropboxFolderLister.PathCheckMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Source = source;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.PathCheckMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task UploadInternalAsync(string sourcePath, string targetPath) {
+            DropboxFolderLister.UploadMachine machine = new DropboxFolderLister.UploadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.SourcePath = sourcePath;
+            machine.TargetPath = targetPath;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.UploadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private System.Threading.Tasks.Task StartSessionUploadAsync(long offset, string path) {
+            DropboxFolderLister.SessionUploadMachine machine = new DropboxFolderLister.SessionUploadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Offset = offset;
+            machine.FilePath = path;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.SessionUploadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        protected internal override System.Threading.Tasks.Task WriteChunkAsync(ByteBuffer2 chunk, long offset) {
+            DropboxFolderLister.ChunkUploadMachine machine = new DropboxFolderLister.ChunkUploadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Chunk = chunk;
+            machine.Offset = offset;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.ChunkUploadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        private void BuildRequestUrl(string url, TextBuffer2 output) {
+            output.S(url);
+            output.I();
+            // While rawRequest is set, the url is used as given: search filters are not registered
+            // and its query string is not rebuilt. ResetTransferState clears the flag.
+            if (rawRequest) return;
+            int queryStart;
+            // Search filters are registered before the parameters already present in the url.
+            for (int index = 0; index < searchFilters.Count; index++) {
+                QueryParam param = (QueryParam)searchFilters[index];
+                jR(param.x(), param.I());
+            }
+            // The query string after the '?' is split on '&'. The url is then cut back to its part
+            // before '?' and rebuilt below from the collected parameters.
+            queryStart = output.eM('?');
+            if (queryStart > -1) {
+                StringList2 parts = new StringList2();
+                a(output.ek(queryStart + 1), "&", parts);
+                output.n(0, queryStart);
+                TextBuffer2 name = new TextBuffer2();
+                TextBuffer2 value = new TextBuffer2();
+                int partIndex = 0;
+                while (partIndex < parts.U()) {
+                    name.S(parts.U(partIndex));
+                    int separator = name.eM('=');
+                    // A part with no '=', or whose '=' is its last character, is registered whole
+                    // as the name with an empty value. A part beginning with '=' matches neither
+                    // branch and is dropped.
+                    if (separator < 0 || !(separator < name.W() - 1)) {
+                        value.D();
+                        jR(name.K(), value.K());
+                    } else if (separator > 0) {
+                        value.S(name.ek(separator + 1));
+                        name.n(0, separator);
+                        jR(name.K(), value.K());
+                    }
+                    partIndex++;
+                }
+            }
+            // The first parameter is preceded by '?' and every later one by '&'. When no
+            // parameters were collected, the url is left without a query string.
+            for (int index = 0; index < icp.Count; index++) {
+                QueryParam param = (QueryParam)icp[index];
+                output.r(index > 0 ? '&' : '?');
+                output.eO(param.x());
+                output.r('=');
+                output.eO(param.I());
+            }
+        }
+        protected internal override System.Threading.Tasks.Task SendChunkAsync(string path, int total, byte[] data, int count, bool isLast) {
+            DropboxFolderLister.FinishUploadMachine machine = new DropboxFolderLister.FinishUploadMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Path = path;
+            machine.Total = total;
+            machine.Data = data;
+            machine.Count = count;
+            machine.IsLast = isLast;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.FinishUploadMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+        protected internal override void ResetTransferState() {
+            // Clears the per-transfer flags before the base reset. rawRequest matters most here,
+            // since while it stays set BuildRequestUrl skips all query handling.
+            uploadStarted = false;
+            uploadFinished = false;
+            rawRequest = false;
+            base.ResetTransferState();
+        }
+        protected internal override System.Threading.Tasks.Task ParseResponseAsync(TextBuffer2 error) {
+            DropboxFolderLister.ErrorReportMachine machine = new DropboxFolderLister.ErrorReportMachine();
+            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.Owner = this;
+            machine.Error = error;
+            machine.State = -1;
+            machine.Builder.Start<DropboxFolderLister.ErrorReportMachine>(ref machine);
+            return machine.Builder.Task;
+        }
+    }
+}

@@ -1,0 +1,64 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents btnQAZoomOut2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelItem4 As DevComponents.DotNetBar.LabelItem
+    Private WithEvents TreeGXQA As DevComponents.Tree.TreeGX
+    Friend WithEvents Node30 As DevComponents.Tree.Node
+    Friend WithEvents NodeConnector27 As DevComponents.Tree.NodeConnector
+    Friend WithEvents ElementStyle54 As DevComponents.Tree.ElementStyle
+    Friend WithEvents NodeConnector28 As DevComponents.Tree.NodeConnector
+    Friend WithEvents NodeConnector29 As DevComponents.Tree.NodeConnector
+    Friend WithEvents ElementStyle55 As DevComponents.Tree.ElementStyle
+    Friend WithEvents ElementStyle56 As DevComponents.Tree.ElementStyle
+    Friend WithEvents ElementStyle57 As DevComponents.Tree.ElementStyle
+    Friend WithEvents ElementStyle58 As DevComponents.Tree.ElementStyle
+    Friend WithEvents ElementStyle59 As DevComponents.Tree.ElementStyle
+    Friend WithEvents ElementStyle60 As DevComponents.Tree.ElementStyle
+    Friend WithEvents TabItemQC As DevComponents.DotNetBar.TabItem
+    Friend WithEvents RibbonBarSettingsViewer As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents ItemContainer14 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents chkTextMining As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents chkMineForBarcodes As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents ItemContainer16 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents chkSaveXMLDocType As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents chkSaveCSVDocType As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents lblProfileName As DevComponents.DotNetBar.LabelX
+    Friend WithEvents TabControlPanel3 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents Panel4 As System.Windows.Forms.Panel
+    Friend WithEvents TabItemHelp As DevComponents.DotNetBar.TabItem
+    Friend WithEvents btnResetLicense As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonPanel6 As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonBarPrivacy As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnExaminePrivacy As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonTabPrivacy As DevComponents.DotNetBar.RibbonTabItem
+    Friend WithEvents btnClearThreads As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnIdentityAnalytics As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelX17 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents btnColorCOunt As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents lblReduction As DevComponents.DotNetBar.LabelX
+    Friend WithEvents CircProgThreshold As DevComponents.DotNetBar.Controls.CircularProgress
+    Friend WithEvents RibbonPanelBookmarks As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonBar4 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents cmbBookmarkTypes As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents RibbonTabBookmarks As DevComponents.DotNetBar.RibbonTabItem
+    Friend WithEvents btnOnBarcodes As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnBoomkarlsClear As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonBarBatch As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents LabelItem1 As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents tsLabelIndexProfile As DevComponents.DotNetBar.LabelX
+    Friend WithEvents tsStatusLabel1 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents SplitContainer2 As System.Windows.Forms.SplitContainer
+    Friend WithEvents ControlContainerItem2 As DevComponents.DotNetBar.ControlContainerItem
+    Friend WithEvents RibbonBar1 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents chkShowAnchors As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents btnDocTypeSaveProfile As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents txtAnchorWord As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents ItemContainer17 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnAnchorROI As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents exPanelTraining As DevComponents.DotNetBar.ExpandablePanel
+    Friend WithEvents mtPanelTraining As DevComponents.DotNetBar.Metro.MetroTilePanel
+    Friend WithEvents mtGettingStarted As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtLoadingFiles As DevComponents.DotNetBar.Metro.MetroTileItem
+
+End Class

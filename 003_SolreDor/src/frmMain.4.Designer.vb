@@ -1,0 +1,65 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+
+    Friend WithEvents LabelX24 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents TabSettingsIDInspector As DevComponents.DotNetBar.TabItem
+    Friend WithEvents LabelX26 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents scMain As System.Windows.Forms.SplitContainer
+    Friend WithEvents NumericDebugger As System.Windows.Forms.NumericUpDown
+    Friend WithEvents gboxPrivAuditor As System.Windows.Forms.GroupBox
+    Friend WithEvents chkControlPrivacyInfractionOutput As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents cmbPrivacyControlMethod As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents cmbApplyRedactions As DevComponents.Editors.ComboItem
+    Friend WithEvents cmbDisableOutput As DevComponents.Editors.ComboItem
+    Friend WithEvents chkAuditInfractions As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents cmbForceEncryption As DevComponents.Editors.ComboItem
+    Friend WithEvents chkAuditDetails As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents txtAuditSearch As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents btnIdentitySearch As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents scAuditor As System.Windows.Forms.SplitContainer
+    Friend WithEvents AdvTreeAuditUsers As DevComponents.AdvTree.AdvTree
+    Friend WithEvents NodeConnector8 As DevComponents.AdvTree.NodeConnector
+    Friend WithEvents ElementStyle5 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents DateInputAuditor As DevComponents.Editors.DateTimeAdv.DateTimeInput
+    Friend WithEvents lblSince As DevComponents.DotNetBar.LabelX
+    Friend WithEvents LabelX8 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents tabControlAuditor As DevComponents.DotNetBar.SuperTabControl
+    Friend WithEvents SuperTabControlPanel1 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents MetroTilePanel3 As DevComponents.DotNetBar.Metro.MetroTilePanel
+    Friend WithEvents ItemContainer10 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents mtSSns As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtCCards As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtEmails As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtURLs As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtOthers As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents Panel8 As System.Windows.Forms.Panel
+    Friend WithEvents lblAuditTitle As System.Windows.Forms.Label
+    Friend WithEvents tabAuditInfractions As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents Panel10 As System.Windows.Forms.Panel
+    Friend WithEvents lblSuspectInfractions As System.Windows.Forms.Label
+    Friend WithEvents ButtonX1 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents cMenuResults As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents CMenuKeepResult As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents gBoxTargetDatabase As System.Windows.Forms.GroupBox
+    Friend WithEvents optExcell As System.Windows.Forms.RadioButton
+    Friend WithEvents btnAccess As System.Windows.Forms.Button
+    Friend WithEvents lblSQL4 As System.Windows.Forms.Label
+    Friend WithEvents txtAuditSQLPassword As System.Windows.Forms.TextBox
+    Friend WithEvents txtAuditSQLLogin As System.Windows.Forms.TextBox
+    Friend WithEvents txtAuditSQLServer As System.Windows.Forms.TextBox
+    Friend WithEvents txtAuditSQLDBName As System.Windows.Forms.TextBox
+    Friend WithEvents lblSQL6 As System.Windows.Forms.Label
+    Friend WithEvents lblSQL5 As System.Windows.Forms.Label
+    Friend WithEvents lblSQL2 As System.Windows.Forms.Label
+    Friend WithEvents lblSQL1 As System.Windows.Forms.Label
+    Friend WithEvents optDBSQL As System.Windows.Forms.RadioButton
+    Friend WithEvents optDBAccess As System.Windows.Forms.RadioButton
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents btnNewPrivacyPattern As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents SuperTabControlPanel2 As DevComponents.DotNetBar.SuperTabControlPanel
+    Friend WithEvents tabAuditorViewer As DevComponents.DotNetBar.SuperTabItem
+    Friend WithEvents lvAuditSuspects As System.Windows.Forms.ListView
+    Friend WithEvents ColumnHeader1 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader2 As System.Windows.Forms.ColumnHeader
+End Class

@@ -1,0 +1,56 @@
+Partial Public Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents chkOCRAdaptive As CheckBox
+    Friend WithEvents lblField3Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents lblField2Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents lblField1Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents btnDocTypePrevious As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocTypeNext As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelX44 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtIndexFileNaming As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents btnDocTypePage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents gboxBookmarks As GroupBox
+    Friend WithEvents Label12 As Label
+    Friend WithEvents txtBookmarkLayout As TextBox
+    Friend WithEvents treeGXResults As DevComponents.Tree.TreeGX
+    Friend WithEvents Node29 As DevComponents.Tree.Node
+    Friend WithEvents NodeConnector25 As DevComponents.Tree.NodeConnector
+    Friend WithEvents ElementStyle47 As DevComponents.Tree.ElementStyle
+    Friend WithEvents NodeConnector24 As DevComponents.Tree.NodeConnector
+    Friend WithEvents lblSearchNavigation As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents btnSHarePointTest As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents gboxQCReason As System.Windows.Forms.GroupBox
+    Friend WithEvents txtQCReason As System.Windows.Forms.TextBox
+    Friend WithEvents chkSettingsSplitOnBookmarks As System.Windows.Forms.CheckBox
+    Friend WithEvents TabControlPanel35 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents scSettingsEnhance As System.Windows.Forms.SplitContainer
+    Friend WithEvents GroupBox4 As System.Windows.Forms.GroupBox
+    Friend WithEvents lblDespeckeKernel As DevComponents.DotNetBar.LabelX
+    Friend WithEvents intSettingsSmoothingKernel As DevComponents.Editors.IntegerInput
+    Friend WithEvents intSettingsBlankPageRatio As DevComponents.Editors.IntegerInput
+    Friend WithEvents lblSettingsSensitivity As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldSettingsSensitivity As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents lblSettingsThreshold As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldSettingsThreshold As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents GroupBox5 As System.Windows.Forms.GroupBox
+    Friend WithEvents chkSettingsDespeckle As System.Windows.Forms.CheckBox
+    Friend WithEvents sldSettingsDespeckleStrength As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents chkSettingsRemoveBlankPages As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSettingsAutoRotate As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSettingsDeskew As System.Windows.Forms.CheckBox
+    Friend WithEvents TabItemEnhance As DevComponents.DotNetBar.TabItem
+    Friend WithEvents lblDespeckleKernel As DevComponents.DotNetBar.LabelX
+    Friend WithEvents LabelX47 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents chkPerformAdaptiveCleanup As System.Windows.Forms.CheckBox
+    Friend WithEvents chkPerformDynamicBinarization As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSettingsSimpleThresholding As System.Windows.Forms.CheckBox
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents txtSeparatorScript As System.Windows.Forms.TextBox
+    Friend WithEvents gboxBarcodeStamping As System.Windows.Forms.GroupBox
+    Friend WithEvents chkSettingsStampFiles As System.Windows.Forms.CheckBox
+    Friend WithEvents LabelX7 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents scEnhance As System.Windows.Forms.SplitContainer
+    Friend WithEvents GdViewerEnhanceBefore As GdPicture14.GdViewer
+End Class

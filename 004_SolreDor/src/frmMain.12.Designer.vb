@@ -1,0 +1,59 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents chkZone5 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents chkZone4 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents chkZone3 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents chkZone2 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents chkZone1 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents GroupBox11 As System.Windows.Forms.GroupBox
+    Friend WithEvents lblOCRSettingsExtractedText As System.Windows.Forms.Label
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents btnDocsOpenFile2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocsSave As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocAddToENd As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocsTreeGXZoomIN As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocsTreeGXZoomOut As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ButtonItem8 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents chkRejectIfNoFirstPageBC As System.Windows.Forms.CheckBox
+    Friend WithEvents AdvTreeDocTypes As DevComponents.AdvTree.AdvTree
+    Friend WithEvents AdvTreeRoot As DevComponents.AdvTree.Node
+    Friend WithEvents NodeConnector7 As DevComponents.AdvTree.NodeConnector
+    Friend WithEvents ElementStyle4 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents ElementStyle44 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents ElementStyle41 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents ElementStyle42 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents ElementStyle43 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents chkOCRZoneDespeckle As System.Windows.Forms.CheckBox
+    Friend WithEvents gboxPrivacyWorkflow As System.Windows.Forms.GroupBox
+    Friend WithEvents cmbPrivacyWorkflow As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents ComboItem11 As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboItem12 As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboItem13 As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboItem14 As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboItem15 As DevComponents.Editors.ComboItem
+    Friend WithEvents cmbPrivacyMasking As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents lblPrivacyMasking As System.Windows.Forms.Label
+    Friend WithEvents ComboBlackout As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboWhiteout As DevComponents.Editors.ComboItem
+    Friend WithEvents ComboHighlight As DevComponents.Editors.ComboItem
+    Friend WithEvents GdViewerAuditor As GdPicture14.GdViewer
+    Friend WithEvents ElementStyle35 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents ElementStyle36 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents RibbonControlMain As DevComponents.DotNetBar.RibbonControl
+    Friend WithEvents RibbonPanel4 As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonBarAbout As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnEmailUs As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnBuyOnline As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents RibbonPanelQuality As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonPanel5 As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonBarProfiles As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnCreateNew As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocTypeDelete As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnLoadDTC As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocTypeEdit As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnSaveDocType As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonPanelHelp As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonTabQuality As DevComponents.DotNetBar.RibbonTabItem
+
+End Class

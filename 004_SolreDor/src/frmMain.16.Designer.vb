@@ -1,0 +1,55 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents RibbonTabAnnotations As DevComponents.DotNetBar.RibbonTabItem
+    Friend WithEvents ItemContainer11 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnDocInsertBefore2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocInsertAfter2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ItemContainer5 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents ButtonItem12 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ButtonItem13 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents PanelStructureNode As System.Windows.Forms.Panel
+    Friend WithEvents rtbBarcodeValues As DevComponents.DotNetBar.Controls.RichTextBoxEx
+    Friend WithEvents lblFlyPath As DevComponents.DotNetBar.LabelX
+    Friend WithEvents ButtonX11 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents flyPBox As System.Windows.Forms.PictureBox
+    Friend WithEvents lblFlyDocName As DevComponents.DotNetBar.LabelX
+    Friend WithEvents btnDocAddToEnd2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents TabControlLeft As DevComponents.DotNetBar.TabControl
+    Friend WithEvents TabControlPanel7 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents TabLeftQC As DevComponents.DotNetBar.TabItem
+    Friend WithEvents TabControlPanel10 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents BookmarksTree1 As GdPicture14.BookmarksTree
+    Friend WithEvents TabLeftBookmarks As DevComponents.DotNetBar.TabItem
+    Friend WithEvents RibbonBar3 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents RibbonBarAnnotation As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnDrawCircle2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDrawRectangle2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnHighlight2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnText2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnWatermark2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnSignature2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnWhiteout2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDrawArrow2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDrawLine2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDrawSketch2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnBlackout2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDeleteAnnotation2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents exPanelSearchAudits As DevComponents.DotNetBar.ExpandablePanel
+    Friend WithEvents btnSelect2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonPanel1 As DevComponents.DotNetBar.RibbonPanel
+    Friend WithEvents RibbonTabPages As DevComponents.DotNetBar.RibbonTabItem
+    Friend WithEvents btnDocsNew2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnImportFolder As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocClose As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents rMenuDelete As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents rMenuWidth As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents rMenuColor As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents rMenuFont As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents rMenuLighten As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents rMenuDarken As DevComponents.DotNetBar.RadialMenuItem
+    Friend WithEvents RibbonBarExit As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnDocsExit3 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonBar6 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnPageAnnotate As DevComponents.DotNetBar.ButtonItem
+End Class

@@ -1,0 +1,52 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents btnPageDelete As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageRotate As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ItemContainer21 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnThumbsSmaller As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnThumbsBigger As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ItemContainer3 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnDocTreeZIn As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocTreeZOut As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocsSave2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonBar2 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents ItemContainer18 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnPageZoomin As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageZoomOut As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageZoomExtents As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageZoomWindow As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageViewRotate As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageViewPan As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPreviousPage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents lblPageNumber As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnNextPage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ProgressBarX1 As DevComponents.DotNetBar.Controls.ProgressBarX
+    Friend WithEvents TabControlPanel12 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents AdvTreeIDInspector As DevComponents.AdvTree.AdvTree
+    Friend WithEvents NodeRoot As DevComponents.AdvTree.Node
+    Friend WithEvents NodeConnector3 As DevComponents.AdvTree.NodeConnector
+    Friend WithEvents ElementStyle3 As DevComponents.DotNetBar.ElementStyle
+    Friend WithEvents TabItemInspector As DevComponents.DotNetBar.TabItem
+    Friend WithEvents TabControlPanel13 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents TabItemDocuments As DevComponents.DotNetBar.TabItem
+    Friend WithEvents btnDocumentsShowTree As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnToggleThumbsView As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents RibbonBar7 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnPageEdit2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageDelete2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPageRotate2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ItemContainer19 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents btnThumbsBigger2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnThumbsSmaller2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonBar8 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnPagesShow As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPagesThumbs As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents TabControlPanel16 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents lstSearchResults As System.Windows.Forms.ListView
+    Friend WithEvents ColumnHeader11 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader12 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader13 As System.Windows.Forms.ColumnHeader
+End Class

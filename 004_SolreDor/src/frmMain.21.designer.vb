@@ -1,0 +1,50 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ItemContainer26 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents ButtonItem25 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ButtonItem26 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelItem5 As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents btnAICloudUpload As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnAIWorkflows2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents RibbonTabAICloud As DevComponents.DotNetBar.RibbonTabItem
+    Friend WithEvents RibbonBarDB As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents cmbSearchDB2 As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents LabelX10 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents LabelX16 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents numSearchSize As System.Windows.Forms.NumericUpDown
+    Friend WithEvents Node31 As DevComponents.Tree.Node
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents lblSearchFilters As DevComponents.DotNetBar.LabelX
+    Friend WithEvents cmbSearchFilters2 As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents CMBSearchFilters As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents ComboBoxItem1 As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents gboxSearchFilters As System.Windows.Forms.GroupBox
+    Friend WithEvents btnSearchFilterAdd As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnSearchFilterEdit As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents RibbonBar9 As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents cmbIndexDatabases As DevComponents.DotNetBar.ComboBoxItem
+    Friend WithEvents btnPatternApprove As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnPatternSearch As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents RibbonBarIndex As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnSearchEdit As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnSearchUpdate As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnClearSearch2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnIndexingSearch1 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnSearchFilterDelete As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnSearchResults As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnIndexDocument2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents lblIndexDBName As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents ColumnPosition As System.Windows.Forms.ColumnHeader
+    Friend WithEvents btnFileSaveAs As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPrivacyRedactRect As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPrivacyMergeAnnotation As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPrivacyDeleteAnnotation As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPrivacyDrawWhiteout As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnPrivacyExport As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ButtonItem18 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents tsProgressBar As System.Windows.Forms.ToolStripProgressBar
+    Friend WithEvents RibbonPrivacy As DevComponents.DotNetBar.RibbonBar
+    Friend WithEvents btnQCPrivacyDrawWhiteout As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnQCRedactRect As DevComponents.DotNetBar.ButtonItem
+End Class

@@ -1,0 +1,62 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents gdviewerminingOverview As GdPicture14.GdViewer
+    Friend WithEvents LabelX33 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtBarcodeConfidence As System.Windows.Forms.TextBox
+    Friend WithEvents txtBarcodeExtraction As System.Windows.Forms.TextBox
+    Friend WithEvents btnIndexClose As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnIndexDoc As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnSkipFile As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelX35 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtBarcodeType As System.Windows.Forms.TextBox
+    Friend WithEvents TabItem2 As DevComponents.DotNetBar.TabItem
+    Friend WithEvents chkFeatFileNaming As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents btnDocsNew As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnEditZone2Regex As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnEditZone3Regex As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnEditZone1Regex As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents lblZone1Regex As DevComponents.DotNetBar.LabelX
+    Friend WithEvents ButtonItem6 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ButtonItem7 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents ItemContainer13 As DevComponents.DotNetBar.ItemContainer
+    Friend WithEvents lblSearchProfile As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents gboxBarcodeResults As System.Windows.Forms.GroupBox
+    Friend WithEvents LabelX36 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtResultsBarTypes As System.Windows.Forms.TextBox
+    Friend WithEvents LabelX37 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtResultsBarConfidence As System.Windows.Forms.TextBox
+    Friend WithEvents txtResultsBarcodes As System.Windows.Forms.TextBox
+    Friend WithEvents TabControlPanelWatch As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents TabItemWatch As DevComponents.DotNetBar.TabItem
+    Friend WithEvents TabItemWatching As DevComponents.DotNetBar.TabItem
+    Friend WithEvents intExtractionConfidence As DevComponents.Editors.IntegerInput
+    Friend WithEvents Label43 As System.Windows.Forms.Label
+    Friend WithEvents scAuditRight As System.Windows.Forms.SplitContainer
+    Friend WithEvents MetroTileItem1 As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents chkFeatBatchWatch As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents gboxPrivacy As System.Windows.Forms.GroupBox
+    Friend WithEvents gboxDatabases As System.Windows.Forms.GroupBox
+    Friend WithEvents lblZone3Regex As DevComponents.DotNetBar.LabelX
+    Friend WithEvents lblZone2Regex As DevComponents.DotNetBar.LabelX
+    Friend WithEvents chkFeatConfigPatterns As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents btnIndexPrevPage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnIndexNextPage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents optDBCloud As System.Windows.Forms.RadioButton
+    Friend WithEvents optDBMySQL As System.Windows.Forms.RadioButton
+    Friend WithEvents gboxIndexPath As System.Windows.Forms.GroupBox
+    Friend WithEvents CheckBox1 As System.Windows.Forms.CheckBox
+    Friend WithEvents btnIndexSourceFolder As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents LabelX38 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents btnIndexBackupFolder As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents txtIndexSourceFolder As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents btnIndexDestFolder As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents txtIndexBackupFolder As System.Windows.Forms.TextBox
+    Friend WithEvents LabelX40 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtIndexDestFolder As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents btnSaveIndexProfile As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents gboxMisc As System.Windows.Forms.GroupBox
+    Friend WithEvents chkExpect2Pages As System.Windows.Forms.CheckBox
+    Friend WithEvents chkExportCSVofBarcodes As System.Windows.Forms.CheckBox
+
+End Class

@@ -1,0 +1,742 @@
+Imports System.Data
+Imports System.Data.SqlClient
+Imports System.IO
+Imports Microsoft.Win32
+
+Module mIndexFile
+    Public IndexDBName As String
+    Public IndexDataSet As DataSet
+    Public ProfileDataSet As DataSet
+    Public FTPSiteDataSet As DataSet
+    Public blnKeyboardisPassword As Boolean = False
+
+    Public strBarcode1 As String
+    Public strBarcode2 As String
+    Public strBarcode3 As String
+    Public strBarcode4 As String
+    Public strBarcode5 As String
+    Public strBarcode6 As String
+    Public strBarcode7 As String
+    Public strBarcode8 As String
+    Public strBarcode9 As String
+    Public strMsgboxTemp As String
+    Public strTitleBox As String
+
+
+    Public Function InsertColumn(ByVal inName As String, ByVal strDBConn As String, ByVal strDBType As String) As Boolean
+        Dim strSQL As String
+        Dim oCmd As New OleDb.OleDbCommand
+        Dim oConn As New OleDb.OleDbConnection
+        Dim SqlConn As New SqlClient.SqlConnection
+        Dim sqlComm As New SqlClient.SqlCommand
+        Try
+            ' Only the value "sql" selects SqlClient. Every other value, including empty, goes
+            ' through OLE DB.
+            If strDBType = "sql" Then
+                SqlConn.ConnectionString = strDBConn
+                SqlConn.Open()
+
+                sqlComm.Connection = SqlConn
+                ' Doubling "]" keeps the whole name inside one bracketed identifier, so a]b
+                ' becomes [a]]b]. SQL Server gets varchar(200), while the OLE DB branch uses
+                ' Text(255).
+                sqlComm.CommandText = "Alter table dbIndex ADD [" & Replace(inName, "]", "]]") & "] varchar(200) NULL"
+                sqlComm.ExecuteNonQuery()
+                SqlConn.Close()
+                Return True
+            Else
+                oConn.ConnectionString = strDBConn
+                oConn.Open()
+
+
+                oCmd.Connection = oConn
+                oCmd.CommandText = "Alter table dbIndex ADD [" & Replace(inName, "]", "]]") & "] Text(255) "
+                oCmd.ExecuteNonQuery()
+                oConn.Close()
+                Return True
+            End If
+
+        Catch ex As Exception
+
+            ' Any failure returns False, including a column that already exists or a connection
+            ' that cannot open.
+            Return False
+        End Try
+    End Function
+    Public Function InsertDocumentsColumn(ByVal inName As String, ByVal strDBConn As String, ByVal strDBType As String) As Boolean
+        Dim strSQL As String
+        Dim oCmd As New OleDb.OleDbCommand
+        Dim oConn As New OleDb.OleDbConnection
+        Dim SqlConn As New SqlClient.SqlConnection
+        Dim sqlComm As New SqlClient.SqlCommand
+        Try
+            If strDBType = "sql" Then
+                SqlConn.ConnectionString = strDBConn
+                SqlConn.Open()
+
+                sqlComm.Connection = SqlConn
+                sqlComm.CommandText = "Alter table Documents ADD [" & Replace(inName, "]", "]]") & "] varchar(200) NULL"
+                sqlComm.ExecuteNonQuery()
+                SqlConn.Close()
+                Return True
+            Else
+                oConn.ConnectionString = strDBConn
+                oConn.Open()
+
+
+                oCmd.Connection = oConn
+                oCmd.CommandText = "Alter table Documents ADD [" & Replace(inName, "]", "]]") & "] Text(255) "
+                oCmd.ExecuteNonQuery()
+                oConn.Close()
+                Return True
+            End If
+
+        Catch ex As Exception
+
+            Return True
+        End Try
+    End Function
+    ''' <summary>
+    ''' StrSQL is executed exactly as given. strResponse is set only on failure, to the error
+    ''' message followed directly by the SQL text.
+    ''' </summary>
+    Public Function InsertRecord(ByVal StrSQL As String, ByVal strDBConn As String, strDBType As String, ByRef strResponse As String) As Boolean
+        Dim oCmd As New OleDb.OleDbCommand
+        Dim oConn As New OleDb.OleDbConnection
+        Dim SqlConn As New SqlClient.SqlConnection
+        Dim sqlComm As New SqlClient.SqlCommand
+        Try
+            If strDBType = "sql" Then
+                SqlConn.ConnectionString = strDBConn
+                SqlConn.Open()
+                sqlComm.Connection = SqlConn
+                sqlComm.CommandText = StrSQL
+                sqlComm.ExecuteNonQuery()
+                SqlConn.Close()
+                Return True
+            Else
+                oConn.ConnectionString = strDBConn
+                oConn.Open()
+                oCmd.Connection = oConn
+                oCmd.CommandText = StrSQL
+                oCmd.ExecuteNonQuery()
+                oConn.Close()
+                Return True
+            End If
+
+        Catch ex As Exception
+            ' Both connections are checked because either branch may have failed. Only the one
+            ' that was opened can be Open.
+            If Not oConn Is Nothing Then
+                If oConn.State = ConnectionState.Open Then
+                    oConn.Close()
+                End If
+            End If
+            If Not SqlConn Is Nothing Then
+                If SqlConn.State = ConnectionState.Open Then
+                    SqlConn.Close()
+                End If
+            End If
+            strResponse = ex.Message & StrSQL
+            WriteLog("Error Inserting Record" & strResponse, 1)
+
+            Return False
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' The statement runs over ODBC with strDBConn as the ODBC connection string. Failures are
+    ''' logged with the SQL and return False.
+    ''' </summary>
+    Public Function InsertODBCRecord(ByVal StrSQL As String, ByVal strDBConn As String, strDBType As String) As Boolean
+        Dim oCmd As New System.Data.Odbc.OdbcCommand
+        Dim oConn As New System.Data.Odbc.OdbcConnection
+        Try
+            oCmd = New System.Data.Odbc.OdbcCommand
+            oConn = New System.Data.Odbc.OdbcConnection
+            oConn.ConnectionString = strDBConn
+            oConn.Open()
+            oCmd.CommandType = CommandType.Text
+            oCmd.Connection = oConn
+            oCmd.CommandText = StrSQL
+            oCmd.ExecuteNonQuery()
+            oConn.Close()
+            Return True
+        Catch ex As Exception
+            If Not oCmd Is Nothing Then
+                If oConn.State = ConnectionState.Open Then
+                    oConn.Close()
+                End If
+            End If
+            WriteLog("Error Inserting Record" & ex.Message & StrSQL, 1)
+            Return False
+        End Try
+
+    End Function
+
+    Public Function InsertSPRecord(ByVal strFields As String, ByVal strValues As String, ByVal strFileName As String) As Boolean
+        Dim Zones() As String
+        Dim ZoneValues() As String
+
+        Try
+            Zones = Split(strFields, ",")
+            ZoneValues = Split(strValues, ",")
+            Dim z As String = Mid(ZoneValues(0), 2, Len(ZoneValues(0)) - 2)
+            Dim zoneCount As Integer = UBound(Zones)
+
+            Return True
+
+        Catch ex As Exception
+            WriteLog("Error Inserting SharePoint Record" & Err.Description & strFields, 1)
+            Return False
+        End Try
+    End Function
+    Public Function MyDocs_Path() As String
+        ' The trailing backslash lets callers append relative folder and file names.
+        Return FileIO.SpecialDirectories.MyDocuments & "\"
+    End Function
+    Public Function DeleteLogFile() As Boolean
+        Dim Path As String
+        Try
+            ' Log files are named per month: an underscore, the culture's abbreviated month name,
+            ' a hyphen and the four-digit year. Only the current month's file under log\ is
+            ' deleted; IRamplog\ is not touched.
+            Path = (MyDocs_Path() & "log\_" & Format(Now(), "MMM-yyyy") & ".log")
+
+            If IO.File.Exists(Path) Then
+                IO.File.Delete(Path)
+            End If
+            Return True
+        Catch ex As Exception
+
+            Return False
+        End Try
+
+    End Function
+    Public Sub StoreButtonLog()
+        Dim Path As String
+        Dim sTime As String
+        sTime = Format(Now(), "mm-dd-yy:hhmm")
+        ' StreamWriter does not create missing folders, so IRamplog\ is created first.
+        If Not Directory.Exists(MyDocs_Path() & "IRamplog\") Then
+            Directory.CreateDirectory(MyDocs_Path() & "IRamplog\")
+        End If
+        Dim sFileType As String = "PDF"
+        Path = MyDocs_Path() & "IRamplog\_" & Format(Now(), "MMM-yyyy") & ".log"
+        ' Each line has the form *** [ini file]-{time},PDF.
+        Dim FileString As String = "*** [" & DefaultiniFile & "]-{" & sTime & "}," & sFileType
+
+        ' The file is opened for append, so each call adds one line and the first call in a month
+        ' creates the file.
+        Dim sw As New StreamWriter(Path, True)
+        sw.WriteLine(FileString)
+        sw.Close()
+
+    End Sub
+    Public Function GetOutputString(ByVal inoriginalString As String, ByVal inBarcode As String, ByVal inFields As String, ByVal inDelimiter As String, Optional AllowReturnEmptyString As Boolean = False, Optional locPageCount As String = "1") As String
+        ' A null, empty or whitespace-only template returns "" at once, even when
+        ' AllowReturnEmptyString is False.
+        If Trim(inoriginalString) = "" Then
+            Return ""
+        End If
+
+        Dim strMsg As String
+        Dim Barcode(10) As String
+        Dim Zone(10) As String
+
+        Dim sBarcodeCount As String = "0"
+        Dim ReturnString As String
+
+        ReturnString = inoriginalString
+
+        ' Any runtime error jumps to L0, which falls off the end without a Return, so the function
+        ' returns Nothing. GetIndexDefault tests for that.
+        On Error GoTo L0
+
+        'original string
+
+        Dim TempString As String
+        Dim TempStringW As String
+        Dim counter As Integer
+
+        Dim str1, Str2 As String
+
+        'date
+        Dim DDate As String
+        Dim DDateH As String
+        Dim DDateM As String
+        Dim DateString As String
+
+        DDate = Now()
+        ' Year, month and day are joined without zero padding, so month 3 and day 5 end in "-3-5",
+        ' not "-03-05". This string also feeds %fields and the empty-result fallback.
+        DateString = Year(DDate) & "-" & Month(DDate) & "-" & Day(DDate)
+        ' These two Replace calls use the default binary compare, so only lowercase %date and
+        ' %page are filled. The bracketed forms below ignore case.
+        ReturnString = Replace(ReturnString, "%date", DateString)
+        ReturnString = Replace(ReturnString, "%page", locPageCount)
+
+        ' CurrentDoc.SplitNumber grows once per call whose template contains either token. %seq
+        ' and %split in one template get the same number, and each later call gets the next one.
+        If ReturnString.ToLower.Contains("%seq") Or ReturnString.ToLower.Contains("%split") Then
+            CurrentDoc.SplitNumber += 1
+            ReturnString = Replace(ReturnString, "%seq", CurrentDoc.SplitNumber)
+            ReturnString = Replace(ReturnString, "%split", CurrentDoc.SplitNumber)
+        End If
+
+        ReturnString = Replace(ReturnString, "[date]", DateString, 1, -1, CompareMethod.Text)
+        ' [page] is always filled with "1", whatever locPageCount holds.
+        ReturnString = Replace(ReturnString, "[page]", "1", 1, -1, CompareMethod.Text)
+        If InStr(ReturnString, "%utctime", CompareMethod.Text) > 0 Then
+            TempString = Format(Now(), "HH:mm:ss")
+            ReturnString = Replace(ReturnString, "%utctime", TempString)
+            counter += 1
+        End If
+        If InStr(ReturnString, "%time", CompareMethod.Text) > 0 Then
+            ' HHmmssfff is a 24-hour time with milliseconds and no separators, so 14:05:09.123
+            ' becomes "140509123". Each token reads Now separately, so two tokens in one template
+            ' can show different instants.
+            TempString = Format(Now(), "HHmmssfff")
+            ReturnString = Replace(ReturnString, "%time", TempString)
+            counter += 1
+        End If
+        If InStr(ReturnString, "%hour", CompareMethod.Text) > 0 Then
+            TempString = Format(Now(), "HH")
+            ReturnString = Replace(ReturnString, "%hour", TempString)
+            counter += 1
+        End If
+        If InStr(ReturnString, "%minute", CompareMethod.Text) > 0 Then
+            TempString = Format(Now(), "mm")
+            ReturnString = Replace(ReturnString, "%minute", TempString)
+            counter += 1
+        End If
+        If InStr(ReturnString, "%fields", CompareMethod.Text) > 0 Then
+            TempString = Format(Now(), "HHmmssfff")
+            ' %fields becomes the date string, a hyphen and the HHmmssfff time. It holds no zone
+            ' values; those come from %field1 to %field10 and %zone1 to %zone10.
+            ReturnString = Replace(ReturnString, "%fields", DateString & "-" & TempString)
+            'Exchange "%fields" with DateString + time
+            counter += 1
+        End If
+
+        If InStr(ReturnString, "[time]", CompareMethod.Text) > 0 Then
+            TempString = Format(Now(), "HHmmssfff")
+            ReturnString = Replace(ReturnString, "[time]", TempString)
+            counter += 1
+        End If
+
+        'replace zones  and barcodes
+
+
+
+        ReDim Barcode(10)
+        ReDim Zone(10)
+
+        ' Every slot is reset to "" so that tokens with no matching barcode or zone are replaced
+        ' by an empty string.
+        For counter = 0 To UBound(Barcode)
+            Barcode(counter) = ""
+        Next counter
+        For counter = 0 To UBound(Zone)
+            Zone(counter) = ""
+        Next counter
+        'now populate the barcode and zones
+
+        If Trim(inBarcode) <> "" Then
+
+            Dim sTempBarcode() As String
+            ' Values are pipe-separated, so "A|B|C" fills Barcode(0) to Barcode(2). Copying stops
+            ' after index Max_Barcodes_Zones, and the arrays hold indices 0 to 10.
+            sTempBarcode = Split(inBarcode, "|")
+            For Counter = 0 To UBound(sTempBarcode)
+                Barcode(Counter) = sTempBarcode(Counter)
+                If Counter >= Max_Barcodes_Zones Then
+                    Exit For
+                End If
+
+            Next
+
+        End If
+
+        If Trim(inFields) <> "" Then
+
+            Dim sTempZone() As String
+            sTempZone = Split(inFields, "|")
+            For Counter = 0 To UBound(sTempZone)
+                Zone(Counter) = sTempZone(Counter)
+                If Counter >= Max_Barcodes_Zones Then
+                    Exit For
+                End If
+
+            Next
+
+        End If
+
+        sBarcodeCount = (counter + 1).ToString
+
+        ReturnString = Replace(ReturnString, "%NumBarcodes", sBarcodeCount, 1, -1, CompareMethod.Text)
+
+
+        ReturnString = Replace(ReturnString, "[Barcode1]", Barcode(0), 1, -1, CompareMethod.Text) 'for presrverence
+        ReturnString = Replace(ReturnString, "[Barcode2]", Barcode(1), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode3]", Barcode(2), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode4]", Barcode(3), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode5]", Barcode(4), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode6]", Barcode(5), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode7]", Barcode(6), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode8]", Barcode(7), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode9]", Barcode(8), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "[Barcode10]", Barcode(9), 1, -1, CompareMethod.Text)
+
+        ' %bar10 is replaced before %bar1 because "%bar1" is a prefix of "%bar10". In the other
+        ' order, "%bar10" would become the first barcode followed by a literal "0". The same holds
+        ' for %field10 and %zone10 below.
+        ReturnString = Replace(ReturnString, "%bar10", Barcode(9), 1, -1, CompareMethod.Text)
+
+        ReturnString = Replace(ReturnString, "%bar1", Barcode(0), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar2", Barcode(1), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar3", Barcode(2), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar4", Barcode(3), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar5", Barcode(4), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar6", Barcode(5), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar7", Barcode(6), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar8", Barcode(7), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%bar9", Barcode(8), 1, -1, CompareMethod.Text)
+
+        ReturnString = Replace(ReturnString, "%Barcode1", Barcode(0), 1, -1, CompareMethod.Text) 'for presrverence
+        ReturnString = Replace(ReturnString, "%Barcode2", Barcode(1), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode3", Barcode(2), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode4", Barcode(3), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode5", Barcode(4), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode6", Barcode(5), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode7", Barcode(6), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode8", Barcode(7), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode9", Barcode(8), 1, -1, CompareMethod.Text)
+        ReturnString = Replace(ReturnString, "%Barcode10", Barcode(9), 1, -1, CompareMethod.Text)
+        ' %AllBarcodes and %AllBars receive inBarcode unsplit, pipes included.
+        ReturnString = Replace(ReturnString, "%AllBarcodes", inBarcode, 1, -1, CompareMethod.Text) 'for preserverence
+        ReturnString = Replace(ReturnString, "%AllBars", inBarcode, 1, -1, CompareMethod.Text)
+
+
+        ReturnString = Replace(ReturnString, "%field10", Zone(9), 1, -1, CompareMethod.Text)
+
+        ReturnString = Replace(ReturnString, "%field1", Zone(0), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field2", Zone(1), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field3", Zone(2), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field4", Zone(3), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field5", Zone(4), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field6", Zone(5), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field7", Zone(6), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field8", Zone(7), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%field9", Zone(8), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone10", Zone(9), 1, -1, CompareMethod.Text)
+
+        ReturnString = Replace(ReturnString, "%zone1", Zone(0), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%zone2", Zone(1), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%zone3", Zone(2), 1, -1, CompareMethod.Text) 'Again for preserverence
+        ReturnString = Replace(ReturnString, "%zone4", Zone(3), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone5", Zone(4), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone6", Zone(5), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone7", Zone(6), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone8", Zone(7), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ReturnString = Replace(ReturnString, "%zone9", Zone(8), 1, -1, CompareMethod.Text) 'Again for preserverence
+
+        ' A template that reduces to "" is replaced by the date and HHmmssfff time unless
+        ' AllowReturnEmptyString is True. GetIndexDefault passes True, so its results can be
+        ' empty.
+        If ReturnString = "" And AllowReturnEmptyString = False Then
+            ReturnString = DateString & " " & Format(Now(), "HHmmssfff")
+        End If
+        Return ReturnString
+L0:
+
+    End Function
+    Public Function GetIndexDefault(ByVal sDefault As String, ByRef strFileFullPath As String, sBarcode As String, sFields As String, sPageCount As String) As String
+        Dim strPdfPath As String = strFileFullPath
+        Dim FileLenght As Long = 0
+        Dim FilePath As String
+        Dim FileName As String
+        Dim FileType As String
+        Dim TempString As String = ""
+
+
+        Try
+
+            ' %filepath uses the configured destination folder plus the file name. [FilePath]
+            ' below uses the source folder with the extension forced to .pdf.
+            FilePath = ModuleStartUp.MiningProps.DestinationFolder & "\" & Path.GetFileName(strPdfPath)
+            TempString = sDefault
+            TempString = Replace(TempString, "%filename", Path.GetFileNameWithoutExtension(strFileFullPath), 1, -1, CompareMethod.Text)
+            TempString = Replace(TempString, "%filepath", FilePath, 1, -1, CompareMethod.Text)
+
+            FileName = Path.GetFileName(strPdfPath)
+            FileType = Path.GetExtension(strPdfPath)
+
+            ' %pagecount must be filled before GetOutputString runs. That function replaces %page,
+            ' which would turn "%pagecount" into the page count followed by "count".
+            TempString = Replace(TempString, "%pagecount", sPageCount, 1, -1, CompareMethod.Text)
+
+
+            FileType = Replace(FileType, ".", "")
+            strPdfPath = Path.GetDirectoryName(strFileFullPath) & "\" & Path.GetFileNameWithoutExtension(strFileFullPath) & ".pdf"
+            ' The file type is always reported as PDF; the extension read above is overwritten.
+            FileType = "PDF"
+
+            If strPdfPath = "" Then
+                Return TempString
+            End If
+
+            TempString = Replace(TempString, "%filetype", FileType, 1, -1, CompareMethod.Text)
+            TempString = Replace(TempString, "[FileName]", FileName, 1, -1, CompareMethod.Text)
+            TempString = Replace(TempString, "[FilePath]", strPdfPath, 1, -1, CompareMethod.Text)
+            TempString = Replace(TempString, "[FileType]", FileType, 1, -1, CompareMethod.Text)
+            TempString = GetOutputString(TempString, sBarcode, sFields, "|", True, sPageCount)
+            If IsNothing(TempString) Then
+                Return ""
+            End If
+            ' [FileSize] is only filled when %filesize also appears, in any case.
+            If TempString.ToLower.Contains("%filesize") Then
+                If IO.File.Exists(strFileFullPath) Then
+                    Dim fp As New IO.FileInfo(strFileFullPath)
+                    ' The byte count divided by 1024 is a Double stored in a Long, so it rounds to
+                    ' the nearest kilobyte with ties going to even. 1536 bytes gives 2, 2560 bytes
+                    ' also gives 2, and under 512 bytes gives 0.
+                    FileLenght = fp.Length / 1024
+                    TempString = Replace(TempString, "%filesize", FileLenght, 1, -1, CompareMethod.Text)
+
+                    TempString = Replace(TempString, "[FileSize]", FileLenght, 1, -1, CompareMethod.Text)
+                Else
+                    ' When the file is missing, a template consisting only of %filesize becomes
+                    ' "0". Otherwise the token stays in the text.
+                    If TempString.ToLower = "%filesize" Then
+                        TempString = "0"
+                    End If
+                    Return TempString
+                End If
+
+
+            End If
+            Return TempString
+
+        Catch ex As Exception
+            WriteLog("GetIndexDefault " & Err.Description, 1)
+            ' On an error the partly substituted text is returned.
+            Return TempString
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Returns the 1-based field of a pipe-separated string, so "A|B|C" with InField "2" gives "B".
+    ''' Val turns a non-numeric or zero InField into 0, which returns the first field. A field past
+    ''' the end returns "".
+    ''' </summary>
+    Public Function GetTextField(ByVal InString As String, ByVal inDelimiter As String, ByVal InField As String) As String
+        On Error GoTo L0
+
+
+        Dim TempStringW As String
+        Dim counter1 As Integer
+        Dim counter2 As Integer
+        Dim stri As Integer
+        Dim strPost As Integer
+        Dim strPost2 As Integer
+        Dim strPost3 As Integer
+        Dim tempOutput As Integer
+        Dim tempInField As Integer = Val(InField)
+        If Strings.Left(InString, 1) = "|" Then
+            InString = "|" & InString
+        End If
+        ' The appended closing pipe gives the last field a terminator, so field 3 of "A|B|C" gives
+        ' "C".
+        If Strings.Right(InString, 1) <> "|" Then
+            InString = InString & "|"
+        End If
+        TempStringW = InString
+
+        strPost = InStr(InString, "|")
+
+        For counter1 = 1 To tempInField - 1
+            If strPost = 0 Then
+                Return ""
+            Else
+                TempStringW = Strings.Right(TempStringW, Len(TempStringW) - strPost)
+                strPost = InStr(TempStringW, "|")
+
+            End If
+
+        Next counter1
+        Return Strings.Left(TempStringW, strPost - 1)
+
+L0:
+        Return ""
+    End Function
+
+    Public Sub GetTextbyColumn(ByVal InString As String, ByVal inColumns As String, ByVal outString As String)
+        On Error GoTo L0
+
+
+
+        Dim i_posInter, i_posInter2 As Integer
+        Dim i_posDash As Integer
+
+        'string is \ReadItem\inString  (later will change to inString\%barcode:zone\)
+
+        If Strings.Left(inColumns, 1) = "[" Then
+            ' One leading "[" and one trailing "]" are removed, then one pair of parentheses, so
+            ' "[(3-7)]" reduces to "3-7".
+            inColumns = Right(inColumns, Len(inColumns) - 1)
+        End If
+        If Strings.Right(inColumns, 1) = "]" Then
+            inColumns = Left(inColumns, Len(inColumns) - 1)
+        End If
+
+
+        If Strings.Left(inColumns, 1) = "(" Then
+            inColumns = Right(inColumns, Len(inColumns) - 1)
+        End If
+        If Strings.Right(inColumns, 1) = ")" Then
+            inColumns = Left(inColumns, Len(inColumns) - 1)
+        End If
+        'check if we have a range
+        i_posDash = InStr(1, inColumns, "-")
+        ' "3-7" selects characters 3 to 7, Mid(InString, 3, 5), and a single number selects one
+        ' character. A non-numeric part raises an error and leads to L0.
+        If i_posDash > 0 Then
+            i_posInter = Left(inColumns, i_posDash - 1)
+            i_posInter2 = Right(inColumns, Len(inColumns) - i_posDash)
+        Else
+            i_posInter = inColumns
+            i_posInter2 = inColumns
+        End If
+        outString = Mid(InString, i_posInter, i_posInter2 - i_posInter + 1)
+
+        Exit Sub
+L0:
+        outString = ""
+
+    End Sub
+    Public Sub GetTextbyField(ByVal InString As String, ByVal inColumns As String, ByVal outString As String)
+        On Error GoTo L0
+
+        Dim i_posInter, i_posInter2 As Integer
+        Dim i_posDash As Integer
+
+        'string is \ReadItem\inString  (later will change to inString\%barcode:zone\)
+
+        If Strings.Left(inColumns, 1) = "[" Then
+            inColumns = Right(inColumns, Len(inColumns) - 1)
+        End If
+        If Strings.Right(inColumns, 1) = "]" Then
+            inColumns = Left(inColumns, Len(inColumns) - 1)
+        End If
+
+
+        If Strings.Left(inColumns, 1) = "(" Then
+            inColumns = Right(inColumns, Len(inColumns) - 1)
+        End If
+        If Strings.Right(inColumns, 1) = ")" Then
+            inColumns = Left(inColumns, Len(inColumns) - 1)
+        End If
+        'check if we have a range
+        i_posDash = InStr(1, inColumns, "-")
+        If i_posDash > 0 Then
+            i_posInter = Left(inColumns, i_posDash - 1)
+            i_posInter2 = Right(inColumns, Len(inColumns) - i_posDash)
+        Else
+            i_posInter = inColumns
+            i_posInter2 = inColumns
+        End If
+        outString = Mid(InString, i_posInter, i_posInter2 - i_posInter + 1)
+
+        Exit Sub
+L0:
+        outString = ""
+
+    End Sub
+    ''' <summary>
+    ''' True when any of the four names appears anywhere in RenameText, ignoring case.
+    ''' </summary>
+    Private Function BarcodeRelatedRename(ByVal RenameText As String) As Boolean
+        'Function to check if we need to create special rule to change the output file name (Renaming rule)
+
+        Dim i_pos As Integer
+
+        'if it is not then look for other variables
+        i_pos = InStr(LCase(RenameText), "doctypeprops")
+        If i_pos > 0 Then
+            Return True
+        End If
+
+
+        i_pos = InStr(LCase(RenameText), "oafield")
+        If i_pos > 0 Then
+            Return True
+        End If
+
+
+        i_pos = InStr(LCase(RenameText), "oacolumn")
+        If i_pos > 0 Then
+            Return True
+        End If
+
+        i_pos = InStr(LCase(RenameText), "oambar")
+        If i_pos > 0 Then
+            Return True
+        End If
+
+        Return False
+
+    End Function
+    ''' <summary>
+    ''' Lists system DSNs from HKLM\Software\ODBC\ODBC.INI\ODBC Data Sources, each tagged "System";
+    ''' per-user DSNs under HKCU are not read. A 32-bit process sees the 32-bit registry view on
+    ''' 64-bit Windows. If a key is missing, an empty list is returned.
+    ''' </summary>
+    Public Function GetSystemDataSourceNames() As SortedList
+        Dim names As New SortedList
+
+        ' Name of machine
+        Dim sub_key1 As RegistryKey = Registry.LocalMachine.OpenSubKey("Software")
+        If Not sub_key1 Is Nothing Then
+
+            ' Look for ODBC
+            Dim sub_key2 As RegistryKey = sub_key1.OpenSubKey("ODBC")
+            If Not sub_key2 Is Nothing Then
+
+                ' Look for INI.
+                Dim sub_key3 As RegistryKey = sub_key2.OpenSubKey("ODBC.INI")
+                If Not sub_key3 Is Nothing Then
+
+                    ' Look for sources
+                    Dim sub_key4 As RegistryKey = sub_key3.OpenSubKey(
+                        "ODBC Data Sources")
+                    If Not sub_key4 Is Nothing Then
+
+                        ' Build the list.
+                        For Each value_name As String In sub_key4.GetValueNames
+                            names.Add(value_name, "System")
+                        Next
+                    End If
+
+                    ' Close the key.
+                    Try : sub_key4.Close() : Catch : End Try
+                End If
+            End If
+        End If
+        Return names
+    End Function
+
+    Public Function itemGUID() As String
+        ' A new random GUID on every call, in the 36-character hyphenated form.
+        Return System.Guid.NewGuid.ToString
+
+    End Function
+
+End Module

@@ -1,0 +1,56 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents LabelX42 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldOCRSensitivity As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents LabelX43 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldOCRThreshold As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents chkOCRAdaptive As System.Windows.Forms.CheckBox
+    Friend WithEvents lblField3Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents lblField2Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents lblField1Confidence As DevComponents.DotNetBar.LabelX
+    Friend WithEvents btnDocTypePrevious As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnDocTypeNext As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents LabelX44 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents txtIndexFileNaming As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents btnDocTypePage As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents gboxBookmarks As GroupBox
+    Friend WithEvents Label12 As Label
+    Friend WithEvents txtBookmarkLayout As TextBox
+    Friend WithEvents treeGXResults As DevComponents.Tree.TreeGX
+    Friend WithEvents Node29 As DevComponents.Tree.Node
+    Friend WithEvents NodeConnector25 As DevComponents.Tree.NodeConnector
+    Friend WithEvents ElementStyle47 As DevComponents.Tree.ElementStyle
+    Friend WithEvents NodeConnector24 As DevComponents.Tree.NodeConnector
+    Friend WithEvents lblSearchNavigation As DevComponents.DotNetBar.LabelItem
+    Friend WithEvents btnSHarePointTest As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents gboxQCReason As GroupBox
+    Friend WithEvents txtQCReason As TextBox
+    Friend WithEvents chkSettingsSplitOnBookmarks As CheckBox
+    Friend WithEvents TabControlPanel35 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents Panel3 As Panel
+    Friend WithEvents scSettingsEnhance As SplitContainer
+    Friend WithEvents GroupBox4 As GroupBox
+    Friend WithEvents lblDespeckeKernel As DevComponents.DotNetBar.LabelX
+    Friend WithEvents intSettingsSmoothingKernel As DevComponents.Editors.IntegerInput
+    Friend WithEvents intSettingsBlankPageRatio As DevComponents.Editors.IntegerInput
+    Friend WithEvents lblSettingsSensitivity As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldSettingsSensitivity As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents lblSettingsThreshold As DevComponents.DotNetBar.LabelX
+    Friend WithEvents sldSettingsThreshold As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents GroupBox5 As GroupBox
+    Friend WithEvents chkSettingsDespeckle As CheckBox
+    Friend WithEvents sldSettingsDespeckleStrength As DevComponents.DotNetBar.Controls.Slider
+    Friend WithEvents chkSettingsRemoveBlankPages As CheckBox
+    Friend WithEvents chkSettingsAutoRotate As CheckBox
+    Friend WithEvents chkSettingsDeskew As CheckBox
+    Friend WithEvents TabItemEnhance As DevComponents.DotNetBar.TabItem
+    Friend WithEvents lblDespeckleKernel As DevComponents.DotNetBar.LabelX
+    Friend WithEvents grpBatchWatchDelay As GroupBox
+    Friend WithEvents LabelX46 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents intInputBatchWatchDelay As DevComponents.Editors.IntegerInput
+    Friend WithEvents CheckBoxX2 As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents LabelX47 As DevComponents.DotNetBar.LabelX
+    Friend WithEvents chkPerformAdaptiveCleanup As CheckBox
+    Friend WithEvents chkPerformDynamicBinarization As CheckBox
+End Class

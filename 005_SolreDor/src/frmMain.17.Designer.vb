@@ -1,0 +1,53 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents mtAnnotating As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtPrivacy As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtScanSnap As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtSecurity As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtPrint As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtNLP As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents ExPanelNotifications As DevComponents.DotNetBar.ExpandablePanel
+    Friend WithEvents MetroTilePanel2 As DevComponents.DotNetBar.Metro.MetroTilePanel
+    Friend WithEvents TileSpecialOffers As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents tileBuyOnline As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents tileLicensing As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents mtCustomers As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents TileNotifications As DevComponents.DotNetBar.Metro.MetroTileItem
+    Friend WithEvents scHome As System.Windows.Forms.SplitContainer
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents btnExportInfractions2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnRefreshProfiles As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents Panel5 As System.Windows.Forms.Panel
+    Friend WithEvents TabControlPanel4 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents lvCloudStorage As System.Windows.Forms.ListView
+    Friend WithEvents ColumnHeader11 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader12 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader13 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents ColumnHeader14 As System.Windows.Forms.ColumnHeader
+    Friend WithEvents Panel6 As System.Windows.Forms.Panel
+    Friend WithEvents lblCloudStorage As System.Windows.Forms.Label
+    Friend WithEvents TabItemCloudStorage As DevComponents.DotNetBar.TabItem
+    Friend WithEvents btnCloudDelete As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents btnCloudEdit As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents ButtonItem10 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents lblConfigurations As DevComponents.DotNetBar.LabelX
+    Friend WithEvents cmbConfigurations As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents cmbDestCloud As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents cmbSourceCloud As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents chkDestCloud As System.Windows.Forms.CheckBox
+    Friend WithEvents chkSourceCloud As System.Windows.Forms.CheckBox
+    Friend WithEvents btnEmailUs2 As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents btnCloudAdd2 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents txtBarcodeRegex As System.Windows.Forms.TextBox
+    Friend WithEvents ComboText As DevComponents.Editors.ComboItem
+    Friend WithEvents chkSavetoJPG As System.Windows.Forms.CheckBox
+    Friend WithEvents lblProfile As DevComponents.DotNetBar.LabelX
+    Friend WithEvents chkkAuditSendtoQC As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents ComboBox1 As System.Windows.Forms.ComboBox
+    Friend WithEvents Label15 As System.Windows.Forms.Label
+    Friend WithEvents btnMainExit As DevComponents.DotNetBar.ButtonItem
+    Friend WithEvents Node1 As DevComponents.AdvTree.Node
+End Class

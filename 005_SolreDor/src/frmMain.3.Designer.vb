@@ -1,0 +1,52 @@
+Partial Class frmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents TabControlPanel9 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents panelOCR As System.Windows.Forms.Panel
+    Friend WithEvents grpZoneOCR As System.Windows.Forms.GroupBox
+    Friend WithEvents rbOCRTopThird As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRTopCenter As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRAllZones As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRTopRight As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRTopLeft As System.Windows.Forms.RadioButton
+    Friend WithEvents GroupBox22 As System.Windows.Forms.GroupBox
+    Friend WithEvents rbOCRFast As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRAccurate As System.Windows.Forms.RadioButton
+    Friend WithEvents GroupBox19 As System.Windows.Forms.GroupBox
+    Friend WithEvents chkThreaded As System.Windows.Forms.CheckBox
+    Friend WithEvents rbOCRUseGoogle As System.Windows.Forms.RadioButton
+    Friend WithEvents rbOCRUseLanmeRix As System.Windows.Forms.RadioButton
+    Friend WithEvents GroupBox20 As System.Windows.Forms.GroupBox
+    Friend WithEvents chkOCRRemGarbage As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRRemoveUnderlines As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRAutoRotate As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRInvert As System.Windows.Forms.CheckBox
+    Friend WithEvents Label22 As System.Windows.Forms.Label
+    Friend WithEvents chkOCRisOthers As System.Windows.Forms.CheckBox
+    Friend WithEvents Label23 As System.Windows.Forms.Label
+    Friend WithEvents chkOCRisNumeric As System.Windows.Forms.CheckBox
+    Friend WithEvents txtOCRSpecialCharacters As System.Windows.Forms.TextBox
+    Friend WithEvents chkOCRisLower As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRisUpper As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRZoneRemoveSpaces As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRDespeckle As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRZoneRemoveLines As System.Windows.Forms.CheckBox
+    Friend WithEvents chkOCRThickenCharacters As System.Windows.Forms.CheckBox
+    Friend WithEvents TabSettingsOCR As DevComponents.DotNetBar.TabItem
+    Friend WithEvents Label53 As System.Windows.Forms.Label
+    Friend WithEvents IntCOnfidence As DevComponents.Editors.IntegerInput
+    Friend WithEvents TabControlPanel15 As DevComponents.DotNetBar.TabControlPanel
+    Friend WithEvents panelEmailSettings As System.Windows.Forms.Panel
+    Friend WithEvents GroupBoxgMail As System.Windows.Forms.GroupBox
+    Friend WithEvents btnTestEmail As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents lblpvPassword As System.Windows.Forms.Label
+    Friend WithEvents txtEmailPassword As System.Windows.Forms.TextBox
+    Friend WithEvents lblpvUserName As System.Windows.Forms.Label
+    Friend WithEvents txtEmailUser As System.Windows.Forms.TextBox
+    Friend WithEvents lblPVServer As System.Windows.Forms.Label
+    Friend WithEvents txtEmailServer As System.Windows.Forms.TextBox
+    Friend WithEvents GroupBox10 As System.Windows.Forms.GroupBox
+    Friend WithEvents radioOthers As System.Windows.Forms.RadioButton
+    Friend WithEvents radioOutlook As System.Windows.Forms.RadioButton
+    Friend WithEvents TabSettingsEmail As DevComponents.DotNetBar.TabItem
+End Class
