@@ -53,7 +53,7 @@ namespace CloudStorage
 			long tmpRangeStart = mDataRangeStart;
 			mDataRangeStart = -1;
 
-			if (mAccount.Length == 0)
+			if (mAccount.Length() == 0)
 			{
 				throw new ServiceException(603, "Account must be specified.");
 			}
@@ -164,7 +164,7 @@ namespace CloudStorage
 			appendQueryParts(queryParams);
 			// With no access key, the canonical string is still built and readable through
 			// GetStringToSign, but authorization is left unchanged.
-			if (mAccessKey.Length > 0)
+			if (mAccessKey.Length() > 0)
 			{
 				TextBuffer decodedAccessKey = new TextBuffer();
 				TextBuffer encodedAuth = new TextBuffer();
@@ -185,7 +185,7 @@ namespace CloudStorage
 				authorization.SetCString("SharedKey ");
 				authorization.Append(mAccount.ToString());
 				authorization.Append(':');
-				authorization.Append(encodedAuth.ToString(), encodedAuth.Length);		// already base64 encoded.
+				authorization.Append(encodedAuth.ToString(), encodedAuth.Length());		// already base64 encoded.
 			}
 		}
 
@@ -195,12 +195,12 @@ namespace CloudStorage
     /// </summary>
     public void ComputeSasSignature(string service, string resourceUri, ObjectList httpHeaders, TextBuffer authorization)
 		{
-			if (mAccount.Length == 0)
+			if (mAccount.Length() == 0)
 			{
 				throw new ServiceException(603, "Account must be specified.");
 			}
 
-			if (mAccessKey.Length == 0)
+			if (mAccessKey.Length() == 0)
 			{
 				throw new ServiceException(603, "AccessKey must be specified.");
 			}
@@ -331,7 +331,7 @@ namespace CloudStorage
 				
 			// The signature is returned on its own, with no scheme or account prefix.
 			authorization.Clear();
-			authorization.Append(encodedAuth.ToString(), encodedAuth.Length);		// already base64 encoded.
+			authorization.Append(encodedAuth.ToString(), encodedAuth.Length());		// already base64 encoded.
 		}
 
 		private void appendCanonicalParts(ObjectList httpHeaders, int startIndex)
@@ -468,7 +468,7 @@ namespace CloudStorage
 				throw new ServiceException(508, "Cryptographic packages not available, unable to compute HMAC");
 			} 
 			
-			auth.Set(encodedMac.ToString(), encodedMac.Length);
+			auth.Set(encodedMac.ToString(), encodedMac.Length());
 		}
 
 		/// <summary>

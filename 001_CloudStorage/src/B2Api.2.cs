@@ -156,11 +156,6 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
     #endregion
 
-    private async Task EnsureAuthorizedAsync()
-    {
-      await base.AuthorizeAccountAsync();
-      C();
-    }
 
     #region BasicMethods
 
@@ -298,7 +293,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
 
 
-    private async Task FinishLargeFileAsync(string fileId)
+    public async Task FinishLargeFileAsync(string fileId)
     {
       global::CloudStorage.ObjectList2 parts;
       global::CloudStorage.PartInfo2 currentPart;
@@ -360,7 +355,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       }
     }
 
-    private async Task CancelLargeFileAsync(string fileId)
+    public async Task CancelLargeFileAsync(string fileId)
     {
       global::CloudStorage.TextBuffer2 request;
       await WaitForCompletionAsync();

@@ -2,7 +2,7 @@ using System;
 using System.Threading.Tasks;
 namespace CloudStorage {
  internal partial class B2Api : ClientBase , IUploadSource , ICertificateHolder , ICloudClient {
-  private async Task ListBucketsAsync() {
+  public async Task ListBucketsAsync() {
    await pd();
    TextBuffer2 request = new TextBuffer2();
    W("b2_list_buckets",request);

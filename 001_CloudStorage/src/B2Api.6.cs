@@ -45,7 +45,7 @@ namespace CloudStorage
 
                 // set special headers
                 valueBuilder.CatEncoded(FileName);
-                AddRequestHeader("X-Bz-File-Name", valueBuilder.Value);
+                AddRequestHeader("X-Bz-File-Name", valueBuilder.Value());
 
                 // Without an explicit content type "b2/x-auto" is sent, which asks the service to
                 // choose the type itself.
@@ -67,11 +67,11 @@ namespace CloudStorage
                     // before each value is appended.
                     valueBuilder.Reset();
                     valueBuilder.CatEncoded(currentInfo.GetValue());
-                    AddRequestHeader(ExtraBuffer.Value, valueBuilder.Value);
+                    AddRequestHeader(ExtraBuffer.Value, valueBuilder.Value());
                 }
 
                 intOperation = 2;
-                await PerformRequestAsync(headerBuilder.Value, bodyBuilder.Value, true);
+                await PerformRequestAsync(headerBuilder.Value(), bodyBuilder.Value(), true);
 
                 headerBuilder = null;
                 bodyBuilder = null;
@@ -107,7 +107,7 @@ namespace CloudStorage
                 AddRequestHeaderInt("X-Bz-Part-Number", PartNumber);
 
                 intOperation = 2;
-                await PerformRequestAsync(headerBuilder.Value, bodyBuilder.Value, false);
+                await PerformRequestAsync(headerBuilder.Value(), bodyBuilder.Value(), false);
 
                 headerBuilder = null;
                 bodyBuilder = null;
@@ -156,6 +156,7 @@ namespace CloudStorage
             if (authorizationToken_.Length == 0) 
             {
                 await AuthorizeAccountAsync();
+                C();
             }
         }
 
@@ -195,7 +196,7 @@ namespace CloudStorage
 
             try 
             {
-                await SendCommandAsync(urlBuilder.Value, 3, "");
+                await SendCommandAsync(urlBuilder.Value(), 3, "");
                 result = true;
             }
             catch(ApiException apiError) 
@@ -215,7 +216,7 @@ namespace CloudStorage
             PrepareApiRequest("b2_get_file_info", requestBuilder);
 
             AddHeader("fileId", FileId);
-            await SendCommandAsync(requestBuilder.Value, 1, "");
+            await SendCommandAsync(requestBuilder.Value(), 1, "");
 
             await FetchApiResult("/json", RequestBody);
 
@@ -282,7 +283,7 @@ namespace CloudStorage
                     break;
             }
 
-            await SendCommandAsync(queryBuilder.Value, 1, "");
+            await SendCommandAsync(queryBuilder.Value(), 1, "");
             // Results gather across pages only when AccumulatePages is set, the mode is unchanged
             // and this call continues a listing; any other call starts the result list empty.
             if (!(AccumulatePages && lastListMode_ == ListMode) || !isContinuing) 

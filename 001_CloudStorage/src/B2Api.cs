@@ -455,15 +455,6 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task CancelLargeFileAsync(String id) {
-		DeleteFileVersionOperation machine = new DeleteFileVersionOperation();
-		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-		machine.Client = this;
-		machine.FileId = id;
-		machine.State = -1;
-		machine.Builder.Start(ref machine);
-		return machine.Builder.Task;
-	}
 	public System.Threading.Tasks.Task CopyFileAsync(String bucket, String name) {
 		DownloadFileByNameOperation machine = new DownloadFileByNameOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
@@ -479,15 +470,6 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
 		machine.FileId = id;
-		machine.State = -1;
-		machine.Builder.Start(ref machine);
-		return machine.Builder.Task;
-	}
-	public System.Threading.Tasks.Task FinishLargeFileAsync(String id) {
-		FindBucketOperation machine = new FindBucketOperation();
-		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-		machine.Client = this;
-		machine.BucketId = id;
 		machine.State = -1;
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
@@ -518,14 +500,6 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Client = this;
 		machine.BucketId = bucket;
 		machine.FileName = name;
-		machine.State = -1;
-		machine.Builder.Start(ref machine);
-		return machine.Builder.Task;
-	}
-	public System.Threading.Tasks.Task ListBucketsAsync() {
-		ListKeysState machine = new ListKeysState();
-		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-		machine.Client = this;
 		machine.State = -1;
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
@@ -854,16 +828,6 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		// The offset is passed to the machine unchanged as a long, so positions past int range
 		// reach it intact.
 		machine.Offset = offset;
-		machine.State = -1;
-		machine.Builder.Start(ref machine);
-		return machine.Builder.Task;
-	}
-	private System.Threading.Tasks.Task WriteBytesAsync(ByteBuffer2 options, String name) {
-		PartUploader machine = new PartUploader();
-		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-		machine.Owner = this;
-		machine.Options = options;
-		machine.fileName = name;
 		machine.State = -1;
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;

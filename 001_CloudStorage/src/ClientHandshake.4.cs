@@ -987,23 +987,5 @@ namespace CloudStorage
       }
     }
 
-    private sealed partial class FragmentReadTask : IAsyncStateMachine
-    {
-      public int State;
-      public AsyncTaskMethodBuilder Builder;
-      public ByteReader Record;
-      public ClientHandshake Owner;
-      private ByteReader Fragment;
-      private ByteReader Buffer;
-      private byte Type;
-      private int Limit;
-      private int Index;
-      private ByteReader Body;
-      private byte[] Bytes;
-      private byte Flag;
-      private TaskAwaiter<int> IntAwaiter;
-      private TaskAwaiter<ByteReader> RecordAwaiter;
-      private TaskAwaiter Awaiter;
-    }
   }
 }

@@ -5,12 +5,6 @@ namespace CloudStorage
     internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolder, ICloudClient
     { 
 
-		private sealed partial class EmptyStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
-		{
-			void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine)
-			{
-			}
-		}
 		/// <summary>
 		/// Runs the download of the selected item in two awaited steps: a lookup into a fresh
 		/// ItemSink, then cQ. State 0 resumes after the lookup and state 1 after cQ. -1 means
@@ -1175,6 +1169,9 @@ namespace CloudStorage
 				this.item = null;
 				this.folder = null;
 				this.Builder.SetResult();
+			}
+			void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine)
+			{
 			}
 		}
 	}

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage
 {
-	internal sealed partial class CodecOptions : BaseCodec
+	internal sealed partial class CodecOptions : IConnectionSettings
 	{
 		private async Task FlushAsync()
 		{

@@ -1,6 +1,6 @@
 namespace CloudStorage
 {
-	internal sealed partial class CodecOptions : BaseCodec
+	internal sealed partial class CodecOptions : IConnectionSettings
 	{
 		internal void InitializeTables()
 		{

@@ -19,17 +19,11 @@ namespace CloudStorage {
 			WriteBase64(Source, OutputStream, autoClose, false, true);
 		}
 
-		internal Task EncodeUrlSafeBase64Async() {
-			return System.Threading.Tasks.Task.Run(() => this.EncodeUrlSafeBase64());
-		}
 
 		internal void EncodeBase64() {
 			WriteBase64(Source, OutputStream, autoClose, true, false);
 		}
 
-		internal async Task EncodeBase64Async() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodeBase64());
-		}
 
 		/// <summary>
 		/// Url-safe output replaces only symbols 62 and 63 with '-' and '_'.
@@ -96,17 +90,11 @@ namespace CloudStorage {
 			}
 		}
 
-		private async Task WriteBase64Async(IAuthMethod input, IAuthMethod output, bool breakLines, bool pad, bool urlSafe) {
-			await System.Threading.Tasks.Task.Run(() => this.WriteBase64(input, output, breakLines, pad, urlSafe));
-		}
 
 		internal void DecodeUrlSafeBase64() {
 			DecodeBase64Core(Source, OutputStream, true);
 		}
 
-		internal async Task DecodeUrlSafeBase64Async() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeUrlSafeBase64());
-		}
 
 		internal void DecodeBase64() {
 			DecodeBase64Core(Source, OutputStream, false);

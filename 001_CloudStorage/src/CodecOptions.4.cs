@@ -93,15 +93,8 @@ namespace CloudStorage {
         /// Asynchronously decodes HTML entities in the input.
         /// </summary>
         /// <returns>Task.</returns>
-        [System.Runtime.CompilerServices.AsyncStateMachine(typeof(CodecOptions.HtmlEntityReader))]
-
-        private System.Threading.Tasks.Task DecodeHtmlEntitiesAsync() {
-            CodecOptions.HtmlEntityReader machine = new CodecOptions.HtmlEntityReader();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.State = -1;
-            machine.Builder.Start<CodecOptions.HtmlEntityReader>(ref machine);
-            return machine.Builder.Task;
+        private async System.Threading.Tasks.Task DecodeHtmlEntitiesAsync() {
+            await System.Threading.Tasks.Task.Run(() => this.DecodeHtmlEntities());
         }
 
         /// <summary>
@@ -1123,18 +1116,5 @@ namespace CloudStorage {
             }
         }
 
-        /// <summary>
-        /// Reads a header value.
-        /// </summary>
-        private sealed partial class SettingValueMachine : System.Runtime.CompilerServices.IAsyncStateMachine {
-            public int state;
-            public System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string> builder;
-            public CommandRequest reader;
-            public CodecOptions owner;
-            private string result;
-            private System.Runtime.CompilerServices.TaskAwaiter<string> awaiter;
-
-            public SettingValueMachine() { }
-        }
     }
 }

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 #pragma warning disable 1998
 
 namespace CloudStorage {
-	internal sealed partial class CodecOptions: BaseCodec {
+	internal sealed partial class CodecOptions: IConnectionSettings {
 		/// <summary>
 		/// A getter returns the value as text; a setter returns an empty string; unknown names go
 		/// to the base class.

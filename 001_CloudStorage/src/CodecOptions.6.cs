@@ -2,7 +2,7 @@ using System;
 
 namespace CloudStorage {
     internal sealed partial class CodecOptions : IConnectionSettings {
-        private async System.Threading.Tasks.Task RunModeAsync(int mode) {
+        public async System.Threading.Tasks.Task RunModeAsync(int mode) {
             // A second call while a job runs throws error 9. busyState is cleared in the finally
             // block.
             if (this.busyState != 0) {
@@ -239,15 +239,15 @@ namespace CloudStorage {
             return s;
         }
 
-        private async System.Threading.Tasks.Task EncodeUrlSafeBase64Async () {
+        internal async System.Threading.Tasks.Task EncodeUrlSafeBase64Async () {
             await this.WriteBase64Async (this.Source, this.OutputStream, this.autoClose, false, true) ;
         }
 
-        private async System.Threading.Tasks.Task EncodeBase64Async () {
+        internal async System.Threading.Tasks.Task EncodeBase64Async () {
             await this.WriteBase64Async (this.Source, this.OutputStream, this.autoClose, true, false) ;
         }
 
-        private async System.Threading.Tasks.Task DecodeUrlSafeBase64Async () {
+        internal async System.Threading.Tasks.Task DecodeUrlSafeBase64Async () {
             await this.DecodeBase64CoreAsync (this.Source, this.OutputStream, true) ;
         }
 

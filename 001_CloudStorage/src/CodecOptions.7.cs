@@ -1038,38 +1038,5 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed partial class HtmlEntityReader : global::System.Runtime.CompilerServices.IAsyncStateMachine {
-			public int State;
-
-			public global::System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
-
-			public CodecOptions Owner;
-
-			private ByteBuffer3 Reader;
-
-			private byte[] Buffer;
-
-			private int Index;
-
-			private string Text;
-
-			private TextBuilder FirstSource;
-
-			private TextBuilder SecondSource;
-
-			private bool Flag;
-
-			private int Count;
-
-			private int Remaining;
-
-			private char Character;
-
-			private string Name;
-
-			private int Stage;
-
-			private global::System.Runtime.CompilerServices.TaskAwaiter<int> Awaiter;
-		}
 	}
 }

@@ -213,7 +213,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         TextBuilder decoded = new TextBuilder();
         ByteBuffer3 encoded = new ByteBuffer3();
         bool inBase64 = false;
-        global::ByteBuffer3 units = new global::ByteBuffer3();
+        ByteBuffer3 units = new ByteBuffer3();
         IAuthMethod reader = this.j;
         bool toOutput = true;
         string result;
@@ -481,7 +481,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         if (!(pending is null) && pending.H() > 0)
         {
             BufferInputStream source = new BufferInputStream(pending.M());
-            global::ByteBuffer3 encoded = new global::ByteBuffer3();
+            ByteBuffer3 encoded = new ByteBuffer3();
             encoded.dj(markers[0]);
             await this.l(source, encoded, false, false, false);
             encoded.dj(markers[1]);

@@ -55,7 +55,7 @@ namespace CloudStorage
 
                 if (algorithm == null)
                 {
-                    throw new ApiException2(19, "HMAC algorithm \"" + parts[0] + "\" is not supported.");
+                    throw new ApiException(19, "HMAC algorithm \"" + parts[0] + "\" is not supported.");
                 }
 
                 hash = await fC(algorithm);
@@ -70,7 +70,7 @@ namespace CloudStorage
             }
             catch (Exception e)
             {
-                throw new ApiException2(19, ApiException2.ErrorMessage(e));
+                throw new ApiException(19, ApiException.ErrorMessage(e));
             }
         }
 
@@ -185,7 +185,7 @@ namespace CloudStorage
             }
             catch (Exception e)
             {
-                throw new ApiException2(e);
+                throw new ApiException(e);
             }
         }
 
@@ -210,7 +210,7 @@ namespace CloudStorage
                 }
                 catch (IOException e)
                 {
-                    throw new ApiException2(e);
+                    throw new ApiException(e);
                 }
 
                 if (value == -1)
@@ -311,7 +311,7 @@ namespace CloudStorage
                 }
                 catch (Exception e)
                 {
-                    throw new ApiException2(e);
+                    throw new ApiException(e);
                 }
             }
         }

@@ -486,10 +486,6 @@ namespace CloudStorage
         {
             this.RunModeCore(aa);
         }
-        public async Task RunModeAsync(int aa)
-        {
-            await this.RunModeCoreAsync(aa);
-        }
 
         private void RunModeCore(int aa)
         {

@@ -434,21 +434,5 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed partial class ContentReader : IAsyncStateMachine
-		{
-			public int State;
-			public AsyncTaskMethodBuilder Builder;
-			public ItemSink Item;
-			public bool IsNewUpload;
-			public DriveBrowser Owner;
-			private TextBuffer2 requestBuffer;
-			private bool hasUploaded;
-			private long byteCount;
-			private TextBuffer2 contentType;
-			private TextBuffer2 metadataBuffer;
-			private int chunkIndex;
-			private TextBuffer2 contentBuffer;
-			private TaskAwaiter pendingAwaiter;
-		}
 	}
 }

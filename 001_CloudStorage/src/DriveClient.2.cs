@@ -30,17 +30,6 @@ namespace CloudStorage {
             machine.Builder.Start<DriveClient.FileListFetcher>(ref machine);
             return machine.Builder.Task;
         }
-        private System.Threading.Tasks.Task RetrieveItemAsync(string fileId, UploadRequest record) {
-            DriveClient.FileMetadataMachine machine;
-            machine = new DriveClient.FileMetadataMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.FileId = fileId;
-            machine.Record = record;
-            machine.State = -1;
-            machine.Builder.Start<DriveClient.FileMetadataMachine>(ref machine);
-            return machine.Builder.Task;
-        }
         private System.Threading.Tasks.Task FlushAsync() {
             DriveClient.FlushState machine;
             machine = new DriveClient.FlushState();
@@ -90,19 +79,6 @@ namespace CloudStorage {
             machine.parentId = parentId;
             machine.state = -1;
             machine.builder.Start<DriveClient.UploadSessionCreator>(ref machine);
-            return machine.builder.Task;
-        }
-        private System.Threading.Tasks.Task SaveResourceAsync(string folderId, string title, UploadRequest pendingRequest, bool isUpload) {
-            DriveClient.UploadRequestState machine;
-            machine = new DriveClient.UploadRequestState();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.service = this;
-            machine.folderId = folderId;
-            machine.title = title;
-            machine.pendingRequest = pendingRequest;
-            machine.isUpload = isUpload;
-            machine.state = -1;
-            machine.builder.Start<DriveClient.UploadRequestState>(ref machine);
             return machine.builder.Task;
         }
         private System.Threading.Tasks.Task MoveToTrashAsync(string fileId, bool trashedFlag) {
@@ -234,17 +210,6 @@ namespace CloudStorage {
                 extension.v(format.K());
             }
         }
-        private System.Threading.Tasks.Task DownloadChunkAsync(long fileSize, string filePath) {
-            DriveClient.DownloadChunkState machine;
-            machine = new DriveClient.DownloadChunkState();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.owner = this;
-            machine.fileSize = fileSize;
-            machine.filePath = filePath;
-            machine.state = -1;
-            machine.builder.Start<DriveClient.DownloadChunkState>(ref machine);
-            return machine.builder.Task;
-        }
         protected internal override System.Threading.Tasks.Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
             DriveClient.ChunkUploadStateMachine machine;
             machine = new DriveClient.ChunkUploadStateMachine();
@@ -364,20 +329,6 @@ namespace CloudStorage {
                 url.eO(param.I());
                 paramIndex++;
             }
-        }
-        protected internal override System.Threading.Tasks.Task WriteBytesAsync(string boundary, int chunkLength, byte[] buffer, int bufferCount, bool useAltHeader) {
-            DriveClient.ContentWriteStateMachine machine;
-            machine = new DriveClient.ContentWriteStateMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.owner = this;
-            machine.boundary = boundary;
-            machine.chunkLength = chunkLength;
-            machine.buffer = buffer;
-            machine.bufferCount = bufferCount;
-            machine.useAltHeader = useAltHeader;
-            machine.state = -1;
-            machine.builder.Start<DriveClient.ContentWriteStateMachine>(ref machine);
-            return machine.builder.Task;
         }
         protected internal override void ResetState() {
             if (!this.isDirty) {

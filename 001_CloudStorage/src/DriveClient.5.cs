@@ -369,43 +369,5 @@ namespace CloudStorage{
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {}
 		}
 
-		private sealed partial class FileMetadataMachine : IAsyncStateMachine
-		{
-			public int State;
-			public AsyncTaskMethodBuilder Builder;
-			public string FileId;
-			public UploadRequest Record;
-			public DriveClient Owner;
-			private bool HasPermissions;
-			private bool HasOwners;
-			private bool HasSharingUser;
-			private bool HasLastModifyingUser;
-			private bool HasParents;
-			private bool HasThumbnail;
-			private bool HasWebContentLink;
-			private bool HasIconLink;
-			private bool HasShared;
-			private bool HasStarred;
-			private bool HasTrashed;
-			private bool HasExplicitlyTrashed;
-			private bool HasViewedByMe;
-			private bool HasCapabilities;
-			private TextBuffer2 QueryBuilder;
-			private StringList2 Writer;
-			private int Depth;
-			private int Count;
-			private bool HasVersion;
-			private bool HasQuotaBytes;
-			private bool HasCreatedTime;
-			private bool HasSharedWithMeTime;
-			private bool HasOwnedByMe;
-			private bool HasFullFileExtension;
-			private bool HasFileExtension;
-			/// <summary>
-			/// One awaiter field covers every await point, since only one lookup is outstanding at
-			/// a time.
-			/// </summary>
-			private TaskAwaiter<bool> PendingAwaiter;
-		}
 	}
 }

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	partial class DriveClient : ClientBase, IDriveFileOperations, ICertificateHolder, ICloudClient {
-		  async Task UpdateItemAsync(string path, UploadRequest record) {
+		  async Task RetrieveItemAsync(string path, UploadRequest record) {
 		    if (await t(path, "/copyRequiresWriterPermission")) {
 		      // The stored flag is the inverse of the value read.
 		      record.SetReady(!v());

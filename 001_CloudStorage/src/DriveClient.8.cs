@@ -132,7 +132,7 @@ namespace CloudStorage {
       }
     }
 
-    public async Task WriteBytesAsync(string path, int method, byte[] data, int length, bool retry) {
+    protected internal override async Task WriteBytesAsync(string path, int method, byte[] data, int length, bool retry) {
       // A negative length sends the whole array.
       if (length < 0) {
         length = data.Length;

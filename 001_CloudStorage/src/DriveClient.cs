@@ -792,17 +792,6 @@ namespace CloudStorage
 			return stateMachine.Builder.Task;
 		}
 
-		public System.Threading.Tasks.Task SetFileSharedAsync(string driveId, bool hide)
-		{
-			HideDriveStateMachine stateMachine = new HideDriveStateMachine();
-			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-			stateMachine.State = -1;
-			stateMachine.Client = this;
-			stateMachine.DriveId = driveId;
-			stateMachine.Hide = hide;
-			stateMachine.Builder.Start(ref stateMachine);
-			return stateMachine.Builder.Task;
-		}
 
 		public System.Threading.Tasks.Task DeleteRevisionAsync(string resourceId)
 		{

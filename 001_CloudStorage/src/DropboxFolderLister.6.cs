@@ -131,7 +131,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     source.r(parentPath.K(), metadata.GetBody());
   }
 
-  private async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
+  public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
     // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
     // file from being uploaded partway.
     if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.W() == 0)

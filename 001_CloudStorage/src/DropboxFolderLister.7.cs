@@ -103,7 +103,7 @@ namespace CloudStorage
 		/// <summary>
 		/// A negative count means send the whole buffer.
 		/// </summary>
-		private async Task SendChunkAsync(string path, int total, byte[] data, int count, bool isLast)
+		protected internal override async Task SendChunkAsync(string path, int total, byte[] data, int count, bool isLast)
 		{
 			if (count < 0) {
 				count = data.Length;

@@ -842,14 +842,5 @@ namespace CloudStorage {
       void System.Runtime.CompilerServices.IAsyncStateMachine.SetStateMachine(System.Runtime.CompilerServices.IAsyncStateMachine stateMachine) { }
     }
 
-    private sealed partial class DeleteResourceStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
-    {
-      public int State;
-      public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
-      public string Path;
-      public DropboxFolderLister Client;
-      private TextBuffer2 request;
-      private System.Runtime.CompilerServices.TaskAwaiter awaiter;
-    }
   }
 }

@@ -13,7 +13,7 @@ namespace CloudStorage {
 			}
         }
 
-        public override async Task FireError(int errorCode, string errorMessage){
+        public async Task FireErrorAsync(int errorCode, string errorMessage){
             if (eventListener != null) {
                 eventListener.o(errorCode, errorMessage);
             }

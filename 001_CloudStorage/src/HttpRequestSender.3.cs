@@ -136,7 +136,7 @@ namespace CloudStorage
 			}
 		}
 
-		public async Task ApplyRequestConfig(IAuthMethod request)
+		public async Task ApplyRequestConfigAsync(IAuthMethod request)
 		{
 			await this.l(request);
 			if (request != null)
@@ -192,7 +192,7 @@ namespace CloudStorage
 			}
 		}
 
-		public async Task AppendBody(byte[] buffer, int offset, int count)
+		public async Task AppendBodyAsync(byte[] buffer, int offset, int count)
 		{
 			// A null, empty or zero-count buffer ends the upload instead of writing data. It sends
 			// the closing chunk, finishes the response, then always closes and drops the queue

@@ -7,7 +7,7 @@ using System.Runtime.CompilerServices;
 
 namespace CloudStorage
 {
-internal partial class HttpRequestSender : TransferBase
+internal partial class HttpRequestSender : FormUploader
 {
     private sealed partial class SendRequestState : IAsyncStateMachine
     {
@@ -157,7 +157,7 @@ internal partial class HttpRequestSender : TransferBase
                             {
                                 await Owner.D(new StreamAdapter(new FileUploadStream(((TransferBase)Owner).k)), "AttachedFile", true);
                             }
-                            catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException2(IoFailure, 151, "Cannot open AttachedFile: " + ApiException2.ErrorMessage(IoFailure)); }
+                            catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException(IoFailure, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(IoFailure)); }
                         }
                     }
 
@@ -194,7 +194,7 @@ internal partial class HttpRequestSender : TransferBase
 
             if (PendingException != null)
             {
-                throw new ApiException2(PendingException);
+                throw new ApiException(PendingException);
             }
         }
 
@@ -307,8 +307,8 @@ internal partial class HttpRequestSender : TransferBase
             // with error 161.
             if (!negotiatedHttp2)
             {
-                if (!owner.fri) throw new ApiException2(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
-                if (((ChatSession)owner).en()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException2(161, "Plaintext URLs are not supported over HTTP/2.");
+                if (!owner.fri) throw new ApiException(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
+                if (((ChatSession)owner).en()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
                 // The version is set to "1.1" before W so that the fallback request is sent as
                 // HTTP/1.1.
                 owner.X = "1.1";
@@ -371,7 +371,7 @@ internal partial class HttpRequestSender : TransferBase
                         {
                             await owner.W(new StreamAdapter(new FileUploadStream(((TransferBase)owner).k)), "AttachedFile", true);
                         }
-                        catch (IOException caught_e) {ioError = caught_e;throw new ApiException2(ioError, 151, "Cannot open AttachedFile: " + ApiException2.ErrorMessage(ioError)); }
+                        catch (IOException caught_e) {ioError = caught_e;throw new ApiException(ioError, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ioError)); }
                     }
 
                     // The empty write with the final flag set ends the request body.
@@ -392,7 +392,7 @@ internal partial class HttpRequestSender : TransferBase
 
                 requestBody = null;
             }
-            catch (Exception caught_e) {failure = caught_e;owner.fqf.mg();throw new ApiException2(failure);}
+            catch (Exception caught_e) {failure = caught_e;owner.fqf.mg();throw new ApiException(failure);}
 
             try
             {

@@ -34,7 +34,7 @@ namespace CloudStorage
             }
             catch (System.IO.IOException)
             {
-                throw new ApiException2(304, "Error closing file \"" + name + "\".");
+                throw new ApiException(304, "Error closing file \"" + name + "\".");
             }
 
             partWritten = 0;
@@ -65,7 +65,7 @@ namespace CloudStorage
             exists = new FileChecker(name).Y();
             if (!overwrite & exists)
             {
-                throw new ApiException2(8, "File \"" + name + "\" exists and Overwrite is set to false.");
+                throw new ApiException(8, "File \"" + name + "\" exists and Overwrite is set to false.");
             }
 
             try
@@ -74,7 +74,7 @@ namespace CloudStorage
             }
             catch (System.IO.IOException)
             {
-                throw new ApiException2(3, "Cannot create file \"" + name + "\".");
+                throw new ApiException(3, "Cannot create file \"" + name + "\".");
             }
         }
 
@@ -202,7 +202,7 @@ namespace CloudStorage
             }
             catch (System.IO.IOException)
             {
-                throw new ApiException2(3, "Cannot create file \"" + fileName + "\".");
+                throw new ApiException(3, "Cannot create file \"" + fileName + "\".");
             }
             partWritten++;
         }

@@ -26,16 +26,6 @@ namespace CloudStorage {
       return ad.Builder.Task;
     }
 
-    private Task ApplyResourceAsync(FileRequestOptions aa, bool ab) {
-      SaveMetadataOperation ad = new SaveMetadataOperation();
-      ad.Builder = AsyncTaskMethodBuilder.Create();
-      ad.Client = this;
-      ad.Request = aa;
-      ad.Flag = ab;
-      ad.State = -1;
-      ad.Builder.Start<SaveMetadataOperation>(ref ad);
-      return ad.Builder.Task;
-    }
 
     private Task SetFolderAsync(string aa, bool ab) {
       SharedLinkOperation ad = new SharedLinkOperation();
@@ -638,19 +628,6 @@ namespace CloudStorage {
       }
     }
 
-    private sealed partial class CopyResourceStateMachine : IAsyncStateMachine {
-      public int State;
-      public AsyncTaskMethodBuilder<string> Builder;
-      public string ResourceId;
-      public string ParentId;
-      public string Name;
-      public StorageClient Owner;
-      private TextBuffer2 request;
-      private bool hasFile;
-      private string result;
-      private TaskAwaiter voidAwaiter;
-      private TaskAwaiter<string> stringAwaiter;
-    }
 
     /// <summary>
     /// Ends a resumable upload. The resume address must be non-empty, or CheckNotEmpty stops the
@@ -749,19 +726,6 @@ namespace CloudStorage {
       }
     }
 
-    protected internal override Task UploadFragmentAsync(string aa, int ab, byte[] ad, int af, bool ah) {
-      UploadBufferOperation aj = new UploadBufferOperation();
-      aj.Builder = AsyncTaskMethodBuilder.Create();
-      aj.Client = this;
-      aj.path = aa;
-      aj.Offset = ab;
-      aj.Buffer = ad;
-      aj.Count = af;
-      aj.IsLast = ah;
-      aj.State = -1;
-      aj.Builder.Start<UploadBufferOperation>(ref aj);
-      return aj.Builder.Task;
-    }
 
     /// <summary>
     /// This and the two forwarders below drop the event without error when no listener is attached.

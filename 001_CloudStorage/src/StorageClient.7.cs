@@ -554,29 +554,5 @@ namespace CloudStorage
             }
         }
 
-        private sealed partial class SaveMetadataOperation : IAsyncStateMachine
-        {
-            public int State;
-
-            public AsyncTaskMethodBuilder Builder;
-
-            public FileRequestOptions Request;
-
-            public bool Flag;
-
-            public StorageClient Client;
-
-            private TextBuffer2 UrlBuilder;
-
-            private TextBuffer2 HeaderBuilder;
-
-            private TextBuffer2 BodyBuilder;
-
-            private TextBuffer2 DigestBuilder;
-
-            private StringList2 Metadata;
-
-            private TaskAwaiter Awaiter;
-        }
     }
 }

@@ -4,7 +4,7 @@ namespace CloudStorage
 	internal partial class StorageClient : ClientBase, IFileResource, ICertificateHolder, ICloudClient
 	{
 	#region Private Methods
-		private async System.Threading.Tasks.Task SaveMetadataOperation(FileRequestOptions Request, bool Flag)
+		private async System.Threading.Tasks.Task ApplyResourceAsync(FileRequestOptions Request, bool Flag)
 		{
 			TextBuffer2 UrlBuilder;
 			TextBuffer2 HeaderBuilder;

@@ -7,7 +7,7 @@ internal partial class StorageClient : ClientBase, IFileResource, ICertificateHo
 /// <summary>
 /// Sends one fragment. Cleanup in the finally block runs whether the send succeeds or throws.
 /// </summary>
-public async  Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) {
+protected internal override async Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) {
 // A negative count means the whole buffer is sent. With a 4096-byte buffer and count -1, all 4096
 // bytes go out.
 if (count < 0) count = buffer.Length;

@@ -576,7 +576,7 @@ namespace CloudStorage {
           }
         }
         else {
-          output = new global::ByteBuffer3();
+          output = new ByteBuffer3();
         }
       }
 
@@ -666,8 +666,8 @@ namespace CloudStorage {
             input = null;
           }
           if (closeOutput && output != null) {
-            if ((object)output is global::ByteBuffer3 && !encrypt && W(GetLocalFilePath()) == 0) {
-              data.I(((global::ByteBuffer3)(object)output).r());
+            if ((object)output is ByteBuffer3 && !encrypt && W(GetLocalFilePath()) == 0) {
+              data.I(((ByteBuffer3)(object)output).r());
             }
             output.uy();
             output = null;

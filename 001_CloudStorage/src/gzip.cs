@@ -240,7 +240,7 @@ namespace CloudStorage
         {
             compressedStream = null;
 
-            global::ByteBuffer3 per = new global::ByteBuffer3();
+            ByteBuffer3 per = new ByteBuffer3();
 
             GZipStream os=new GZipStream(per, CompressionMode.Compress);
 

@@ -372,13 +372,7 @@ namespace CloudStorage {
             return machine.Builder.Task;
         }
         public System.Threading.Tasks.Task DeleteAsync(string path) {
-            DropboxFolderLister.DeleteResourceStateMachine machine = new DropboxFolderLister.DeleteResourceStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.DeleteResourceStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return DeleteResourceAsync(path);
         }
         public System.Threading.Tasks.Task CreateFolderAsync(string path) {
             DropboxFolderLister.DownloadResourceStateMachine machine = new DropboxFolderLister.DownloadResourceStateMachine();
@@ -451,16 +445,6 @@ namespace CloudStorage {
             machine.Builder.Start<DropboxFolderLister.PendingResourceStateMachine>(ref machine);
             return machine.Builder.Task;
         }
-        public System.Threading.Tasks.Task UploadFileAsync(string fromPath, string toPath) {
-            DropboxFolderLister.CopyResourceRunner runner = new DropboxFolderLister.CopyResourceRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            runner.Owner = this;
-            runner.FromPath = fromPath;
-            runner.ToPath = toPath;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.CopyResourceRunner>(ref runner);
-            return runner.Builder.Task;
-        }
         public System.Threading.Tasks.Task<string> DownloadFileAsync(string revision, string path) {
             DropboxFolderLister.RevisionLookupRunner runner = new DropboxFolderLister.RevisionLookupRunner();
             runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
@@ -519,18 +503,6 @@ namespace CloudStorage {
             runner.Builder.Start<DropboxFolderLister.LongPollRunner>(ref runner);
             return runner.Builder.Task;
         }
-        private System.Threading.Tasks.Task CommitUploadSessionAsync(string folderPath, string cursorValue, long sinceTicks, TextBuffer2 buffer) {
-            DropboxFolderLister.CommitUploadSessionMachine machine = new DropboxFolderLister.CommitUploadSessionMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.FolderPath = folderPath;
-            machine.Cursor = cursorValue;
-            machine.SinceTicks = sinceTicks;
-            machine.buffer = buffer;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.CommitUploadSessionMachine>(ref machine);
-            return machine.Builder.Task;
-        }
         /// <summary>
         /// Turns a path argument into output or throws ApiException 604. A value ending in '/' is
         /// checked without that last character. It is then accepted as is in four cases, each only
@@ -566,27 +538,6 @@ namespace CloudStorage {
                 text.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
                 throw new ApiException(604, text.K());
             }
-        }
-        private System.Threading.Tasks.Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
-            DropboxFolderLister.MoveOrCopyMachine machine = new DropboxFolderLister.MoveOrCopyMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.client = this;
-            machine.fromPath = fromPath;
-            machine.toPath = toPath;
-            machine.allowShared = allowShared;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.MoveOrCopyMachine>(ref machine);
-            return machine.builder.Task;
-        }
-        private System.Threading.Tasks.Task UploadRangeAsync(string path, bool overwrite) {
-            DropboxFolderLister.UploadRangeMachine machine = new DropboxFolderLister.UploadRangeMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.client = this;
-            machine.path = path;
-            machine.overwrite = overwrite;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.UploadRangeMachine>(ref machine);
-            return machine.builder.Task;
         }
         private UploadPlan FindPreviewEntry(string key) {
             // An empty key returns null without scanning. Otherwise entries are tried in list
@@ -756,15 +707,6 @@ namespace CloudStorage {
             machine.Builder.Start<DropboxFolderLister.ListFolderMachine>(ref machine);
             return machine.Builder.Task;
         }
-        private System.Threading.Tasks.Task LoadAccountInfoAsync(UploadState response) {
-            DropboxFolderLister.AccountInfoStateMachine machine = new DropboxFolderLister.AccountInfoStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Response = response;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.AccountInfoStateMachine>(ref machine);
-            return machine.Builder.Task;
-        }
         private System.Threading.Tasks.Task LoadSpaceAllocationAsync(UploadState sink) {
             DropboxFolderLister.AllocationStateMachine machine = new DropboxFolderLister.AllocationStateMachine();
             machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
@@ -773,42 +715,6 @@ namespace CloudStorage {
             machine.state = -1;
             machine.builder.Start<DropboxFolderLister.AllocationStateMachine>(ref machine);
             return machine.builder.Task;
-        }
-        private System.Threading.Tasks.Task LoadEntriesAsync() {
-            DropboxFolderLister.EntriesStateMachine machine = new DropboxFolderLister.EntriesStateMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.reader = this;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.EntriesStateMachine>(ref machine);
-            return machine.builder.Task;
-        }
-        private System.Threading.Tasks.Task LoadMetadataAsync(string path, UploadPlan entry) {
-            DropboxFolderLister.MetadataLoadMachine machine = new DropboxFolderLister.MetadataLoadMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Path = path;
-            machine.Entry = entry;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.MetadataLoadMachine>(ref machine);
-            return machine.Builder.Task;
-        }
-        private System.Threading.Tasks.Task LoadSharedLinksAsync() {
-            DropboxFolderLister.SharedLinkListLoader loader = new DropboxFolderLister.SharedLinkListLoader();
-            loader.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            loader.Owner = this;
-            loader.State = -1;
-            loader.Builder.Start<DropboxFolderLister.SharedLinkListLoader>(ref loader);
-            return loader.Builder.Task;
-        }
-        private System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo sink) {
-            DropboxFolderLister.SharedLinkLoader loader = new DropboxFolderLister.SharedLinkLoader();
-            loader.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            loader.Owner = this;
-            loader.Path = path;
-            loader.Sink = sink;
-            loader.State = -1;
-            loader.Builder.Start<DropboxFolderLister.SharedLinkLoader>(ref loader);
-            return loader.Builder.Task;
         }
         private System.Threading.Tasks.Task CheckPathAsync(TextBuffer2 source) {
             DropboxFolderLister.PathCheckMachine machine = new DropboxFolderLister.PathCheckMachine();
@@ -897,19 +803,6 @@ namespace CloudStorage {
                 output.r('=');
                 output.eO(param.I());
             }
-        }
-        protected internal override System.Threading.Tasks.Task SendChunkAsync(string path, int total, byte[] data, int count, bool isLast) {
-            DropboxFolderLister.FinishUploadMachine machine = new DropboxFolderLister.FinishUploadMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Path = path;
-            machine.Total = total;
-            machine.Data = data;
-            machine.Count = count;
-            machine.IsLast = isLast;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.FinishUploadMachine>(ref machine);
-            return machine.Builder.Task;
         }
         protected internal override void ResetTransferState() {
             // Clears the per-transfer flags before the base reset. rawRequest matters most here,

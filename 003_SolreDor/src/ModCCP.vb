@@ -47,10 +47,10 @@ Module ModCCP
             Else
                 estMonth = Month(estDate)
             End If
-            If Day(estDate) < 10 Then
-                estDay = "0" & Day(estDate)
+            If DateAndTime.Day(estDate) < 10 Then
+                estDay = "0" & DateAndTime.Day(estDate)
             Else
-                estDay = Day(estDate)
+                estDay = DateAndTime.Day(estDate)
             End If
             returnval = Year(estDate) & "-" & estMonth & "-" & estDay
             getSysDate = returnval
@@ -170,6 +170,19 @@ Module ModCCP
         Dim strCloudType As String
         Dim strCloudID As String
         Dim strCloudName As String
+        Dim isPrivacy As Boolean
+        Dim ZoneOCR As Boolean
+        Dim CloudStorage As Boolean
+        Dim dbSearch As Boolean
+        Dim LoadQConClick As Boolean
+        Dim Bookmarking As Boolean
+        Dim PDFColor As Boolean
+        Dim PDFGreyscale As Boolean
+        Dim PDFSaveIsMono As Boolean
+        Dim AuditInfractions As Boolean
+        Dim AuditDetails As Boolean
+        Dim AppendToExisting As Boolean
+        Dim SequenceFileName As Boolean
     End Structure
     Public Structure PDFHeader
         Dim Author As String
@@ -199,6 +212,12 @@ Module ModCCP
         Dim isPDF As Boolean
         Dim GDImageID As Integer
         Dim isIndexing As Boolean
+        Dim SplitNumber As Integer
+        Dim GUIID As String
+        Dim ActiveImage As String
+        Dim SourcePDF As String
+        Dim OriginalFile As String
+        Dim IsBarcodeExtracted As Boolean
     End Structure
     Public Structure OCRStructure
         Dim OCRMode As String
@@ -249,6 +268,9 @@ Module ModCCP
         Dim CurrentProject As String
         Dim ServicesAvailable As Boolean
     End Structure
+    ''' <summary>Page properties of a split; declared for the workers' page loops, which hold no members of it yet.</summary>
+    Public Class clsPageProps
+    End Class
     Public Structure WatchFolderSvcOBJ
         Dim Folder As String
         Dim Profile As String
@@ -278,6 +300,7 @@ Module ModCCP
         Dim SearchablePDF As Boolean
         Dim SavetoPDFHeader As Boolean
         Dim PDFBookMarkPattern As String
+        Dim PDFDisallowAccessibility As Boolean
 
     End Structure
     ''' <summary>
@@ -1149,10 +1172,10 @@ Module ModCCP
         Else
             estMonth = Month(myDate)
         End If
-        If Day(myDate) < 10 Then
-            estDay = "0" & Day(myDate)
+        If DateAndTime.Day(myDate) < 10 Then
+            estDay = "0" & DateAndTime.Day(myDate)
         Else
-            estDay = Day(myDate)
+            estDay = DateAndTime.Day(myDate)
         End If
         strCurrDate = Year(myDate) & "-" & estMonth & "-" & estDay
 
@@ -1668,10 +1691,10 @@ errorhandle2:
             estMonth = Month(myDate)
         End If
         CurrYear = Year(myDate)
-        If Day(myDate) < 10 Then
-            estDay = "0" & Day(myDate)
+        If DateAndTime.Day(myDate) < 10 Then
+            estDay = "0" & DateAndTime.Day(myDate)
         Else
-            estDay = Day(myDate)
+            estDay = DateAndTime.Day(myDate)
         End If
         strCurrDate = estMonth & estDay & Year(myDate)
         ' Without IRSession.DateFormat the date is zero-padded month-day-year, so month 3 and day

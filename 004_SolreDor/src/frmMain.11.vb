@@ -170,10 +170,10 @@ Partial Public Class frmMain
                     ' %filename is always expanded, while other defaults are expanded only when
                     ' barcode mining is on.
                     If DefaultValue.ToLower = "%filename" Then
-                        DefaultValue = mIndexFile.GetIndexDefault(DefaultValue, CurrentDoc.FileName, AllBarcodes, AllRegexData, CurrentDoc.Pagecount.ToString)
+                        DefaultValue = ModuleStartUp.GetIndexDefault(DefaultValue, CurrentDoc.FileName, AllBarcodes, AllRegexData, CurrentDoc.Pagecount.ToString)
                     Else
                         If MiningProps.BarcodeMining Then
-                            DefaultValue = mIndexFile.GetIndexDefault(DefaultValue, CurrentDoc.FileName, AllBarcodes, AllRegexData, CurrentDoc.Pagecount.ToString)
+                            DefaultValue = ModuleStartUp.GetIndexDefault(DefaultValue, CurrentDoc.FileName, AllBarcodes, AllRegexData, CurrentDoc.Pagecount.ToString)
                         End If
                     End If
 

@@ -616,7 +616,7 @@ Partial Public Class frmMain
             ocrTextTif = PrepareOCRString(ocrTextTif)
             ocrSource = "Tess"
             If infield.RegexRule <> "" Then
-                ocrTextTif = SolreDor.IRServices.GetRegexExpression(infield.RegexRule, ocrTextTif)
+                ocrTextTif = IRServices.GetRegexExpression(infield.RegexRule, ocrTextTif)
                 ocrTextTif = dfCleanupResults(ocrTextTif, False, CStr(False))
                 tiffConfidence = IRServices.GetOCRConfidence(ocrTextTif, tiffConfidence)
             Else

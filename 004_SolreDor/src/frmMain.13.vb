@@ -7,7 +7,7 @@ Partial Public Class frmMain
 
     Private Sub rbIndexSQL_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbIndexSQL.CheckedChanged
         If rbIndexSQL.Checked = True Then
-            EldaDorLib.ModuleStartUp.IndexProps.IndexDBType = "SQL"
+            ModuleStartUp.IndexProps.IndexDBType = "SQL"
             gboxTargetAccess.Visible = False
             gboxTargetSQL.Visible = True
             gboxTargetSQL.Text = "SQL Server"
@@ -19,7 +19,7 @@ Partial Public Class frmMain
     End Sub
     Private Sub RbIndexAccess_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles rbIndexAccess.CheckedChanged
         If rbIndexAccess.Checked = True Then
-            EldaDorLib.ModuleStartUp.IndexProps.IndexDBType = "Access"
+            ModuleStartUp.IndexProps.IndexDBType = "Access"
             gboxTargetAccess.Visible = True
             gboxTargetSQL.Visible = False
         End If
@@ -74,7 +74,7 @@ Partial Public Class frmMain
 
             ' Extract Barcode 
             If MiningProps.BarcodeMining = True Then
-                arfFolder = mIndexFile.GetOutputString(MiningProps.FolderString, IRServices(1), "|", "", False, "1")
+                arfFolder = ModCCP.GetOutputString(MiningProps.FolderString, IRServices(1), "|", "", False, "1")
             End If
 
             Dim titleCount As Integer = 0
@@ -171,9 +171,9 @@ Partial Public Class frmMain
                         strTextValue = Trim(strTextValue)
                         If strTextValue.Trim <> "" Then
                             'check for convert date
-                            If EldaDorLib.IndexProps.IndexDateSource <> "" Then
+                            If ModuleStartUp.IndexProps.IndexDateSource <> "" Then
                                 Dim dtDateValue As Date = Date.Parse(strTextValue).ToString
-                                strTextValue = dtDateValue.ToString(EldaDorLib.IndexProps.IndexDateDest)
+                                strTextValue = dtDateValue.ToString(ModuleStartUp.IndexProps.IndexDateDest)
                             End If
                             If IsDate(strTextValue) = False Then
                                 'check for dd/mm/yyyy
@@ -189,8 +189,8 @@ Partial Public Class frmMain
                                 Return ""
                             Else
                                 strTextValue = Convert.ToDateTime(strTextValue).ToString("MM/dd/yyyy")
-                                If Not (EldaDorLib.ModuleStartUp.IndexProps.IndexDBType.ToLower = "sql" Or _
-                                    EldaDorLib.ModuleStartUp.IndexProps.IndexDBType.ToLower = "ditc") Then
+                                If Not (ModuleStartUp.IndexProps.IndexDBType.ToLower = "sql" Or _
+                                    ModuleStartUp.IndexProps.IndexDBType.ToLower = "ditc") Then
                                     strTextValue = "#" & strTextValue & "#"
                                 End If
                                 strOtherData = strOtherData & strTextValue.Trim
@@ -374,7 +374,7 @@ Partial Public Class frmMain
                 outDestPath = strRename & ".pdf"
             End If
 
-            If Not EldaDorLib.ModuleStartUp.IndexProps.IndexDBType.ToLower = "ditc" Then
+            If Not ModuleStartUp.IndexProps.IndexDBType.ToLower = "ditc" Then
                 outDestPath = MiningProps.DestinationFolder & "\" & outDestPath
                 If File.Exists(outDestPath) = True Then
                     outDestPath = GetSequFileName(outDestPath)
@@ -398,7 +398,7 @@ Partial Public Class frmMain
 
                 Else
 
-                    nFieldValue = mIndexFile.GetIndexDefault(arrHiddenFieldValue.Item(i), strRename, strvalue, strDataType, "1")
+                    nFieldValue = ModuleStartUp.GetIndexDefault(arrHiddenFieldValue.Item(i), strRename, strvalue, strDataType, "1")
                 End If
                 If strHiddenFields <> "" Then
                     strHiddenFields = strHiddenFields & ","
@@ -417,7 +417,7 @@ Partial Public Class frmMain
                     strHiddenData = strHiddenData & "'" & nFieldValue & "'"
                 Else
                     If LCase(nFieldValue) = "[date/time]" Then
-                        If LCase(EldaDorLib.IndexProps.IndexDBType) = "sql" Then
+                        If LCase(ModuleStartUp.IndexProps.IndexDBType) = "sql" Then
                             nFieldValue = "GETDATE()"
                         Else
                             nFieldValue = "Now()"

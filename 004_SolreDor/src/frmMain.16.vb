@@ -456,7 +456,7 @@ Partial Public Class frmMain
     ''' Loads the selected doc-type profile for editing. Root nodes only enable the editing
     ''' controls. If no node is selected, tnode is Nothing and the Catch ends the method.
     ''' </summary>
-    Private Sub btnDocTypeEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnDocTypeEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDocTypeEdit.Click
         Try
             Dim tnode As New DevComponents.AdvTree.Node
             tnode = AdvTreeDocTypes.SelectedNode

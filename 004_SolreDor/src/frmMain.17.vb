@@ -25,12 +25,12 @@ Partial Public Class frmMain
             Dim newCell As DevComponents.Tree.Cell = New DevComponents.Tree.Cell()
             ' The count taken after LoadProfileSettings is the one used, because that call may
             ' replace Tables(0). CreateDataTypeDS, for one, overwrites it with zone rows.
-            myCount = mIndexFile.ProfileDataSet.Tables(0).Rows.Count
+            myCount = ModuleStartUp.ProfileDataSet.Tables(0).Rows.Count
             LoadProfileSettings()
-            myCount = mIndexFile.ProfileDataSet.Tables(0).Rows.Count
+            myCount = ModuleStartUp.ProfileDataSet.Tables(0).Rows.Count
             If myCount > 0 Then
                 For i = 0 To myCount - 1
-                    Dim tmpRow = mIndexFile.ProfileDataSet.Tables(0).Rows(i)
+                    Dim tmpRow = ModuleStartUp.ProfileDataSet.Tables(0).Rows(i)
                     Dim myID = CInt(tmpRow.Item("ID"))
                     If Not IsDBNull(tmpRow.Item("DocClassName")) Then
                         Dim myProfileName = CType(tmpRow.Item("DocClassName"), String)
@@ -187,8 +187,52 @@ Partial Public Class frmMain
         LoadWatch()
     End Sub
 
+    ''' <summary>
+    ''' Each call creates a new embedded frmWatchFolder, adds it to the watch panel and hooks its
+    ''' FileSenttoQA event again.
+    ''' </summary>
     Private Sub LoadWatch()
-        Return
+        Try
+            DisableAnimations()
+            ' only 3 profiles in lite edition.....
+            If Not (ModCCP.IRSession.ProEdition Or ModCCP.IRSession.EntEdition) Then
+                If 3 < AdvTreeDocTypes.Nodes(0).Nodes.Count Then
+                    popupNotification("This License only supports processing 3 document profiles.  Only 3 will be processed.")
+                End If
+            End If
+            Dim intcount = 0
+            Dim chWatch As New frmWatchFolder()
+            intcount = dbGetDocStatusCount("QC")
+            ' Tile text is DotNetBar markup, so the count is shown large and bold.
+            chWatch.mtQA.Text = "<b><font size=""+8""> " & intcount.ToString & "</font><br/></b>"
+            intcount = dbGetDocStatusCount("Completed")
+            chWatch.mtProcessed.Text = "<b><font size=""+8""> " & intcount.ToString & "</font><br/></b>"
+            intcount = dbGetDocStatusCount("Rejected")
+            chWatch.mtRejects.Text = "<b><font size=""+8""> " & intcount.ToString & "</font><br/></b>"
+            intcount = dbGetDocStatusCount("Pending")
+            chWatch.mtPendingTasks.Text = "<b><font size=""+8""> " & intcount.ToString & "</font><br/></b>"
+            tabMain.SelectedTab = Me.TabItemWatch
+            DisableAnimations()
+            chWatch.ShowInTaskbar = False
+            chWatch.FormBorderStyle = FormBorderStyle.None
+            chWatch.ControlBox = False
+            ' A Form must stop being top-level before it can be added to another control's
+            ' Controls collection.
+            chWatch.TopLevel = False
+            chWatch.Text = ""
+            chWatch.Visible = True
+            chWatch.Left = 0
+            chWatch.Dock = DockStyle.Fill
+            chWatch.Top = 0
+
+            Me.TabControlPanelWatch.Controls.Add(chWatch)
+            tabMain.SelectedTab = Me.TabItemWatch
+            CollapseMenuPanel()
+            ' QA events from the watch form refresh the QA tree and tile count on this form.
+            AddHandler chWatch.FileSenttoQA, AddressOf FileSenttoQA
+        Catch ex As Exception
+
+        End Try
     End Sub
 
     Private Sub intExtractionConfidence_ValueChanged(sender As Object, e As EventArgs) Handles intExtractionConfidence.ValueChanged
@@ -200,7 +244,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub TabItemQA_Click(sender As Object, e As EventArgs) Handles RibbonTabQuality.Click
+    Private Sub TabItemQA_Click(sender As Object, e As EventArgs) Handles RibbonTabQuality.Click, btnQCViewer.Click
         scHome.SplitterDistance = 105
         TabControlLeft.SelectedTab = TabLeftQC
         tabMain.SelectedTab = TabItemAnnotations
@@ -489,14 +533,14 @@ Partial Public Class frmMain
     ''' </summary>
     Private Function CreateDataTypeDS(ByVal myProps As MiningDef) As Boolean
         Try
-            If IsNothing(mIndexFile.ProfileDataSet) = True Then
+            If IsNothing(ModuleStartUp.ProfileDataSet) = True Then
                 popupNotification("  Indexing dataset is missing ")
                 Return False
             End If
 
             ' Rows are emptied before the new table exists. If anything below throws, the
             ' function returns False and leaves this emptied table in place.
-            mIndexFile.ProfileDataSet.Tables(0).Rows.Clear()
+            ModuleStartUp.ProfileDataSet.Tables(0).Rows.Clear()
 
             Dim mynewDTable As New DataTable
             mynewDTable.Columns.Add("FieldName", GetType(String))
@@ -542,8 +586,8 @@ Partial Public Class frmMain
             Next
 
 
-            mIndexFile.ProfileDataSet.Tables.Clear()
-            mIndexFile.ProfileDataSet.Tables.Add(mynewDTable)
+            ModuleStartUp.ProfileDataSet.Tables.Clear()
+            ModuleStartUp.ProfileDataSet.Tables.Add(mynewDTable)
             Return True
         Catch ex As Exception
             Return False

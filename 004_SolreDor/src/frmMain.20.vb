@@ -109,7 +109,7 @@ Partial Public Class frmMain
                     Exit Sub
                 End If
                 tmpLanmeRixOCR = IRWorkerClass.GetRegexExpression(Me.txtOCRSettingsRegex.Text, tmpLanmeRixOCR)
-                tmpLanmeRixOCR = IRWorkerClass.CleanupResults(tmpLanmeRixOCR, False)
+                tmpLanmeRixOCR = IRWorkerClass.CleanupResults(tmpLanmeRixOCR, False, "")
                 If IsNothing(tmpLanmeRixOCR) Then tmpLanmeRixOCR = ""
                 ' An empty result after the expression sets confidence to 0, so the box colour and
                 ' stars show no match.
@@ -138,7 +138,7 @@ Partial Public Class frmMain
             ' before this point, so it is not checked again.
             If Me.txtOCRSettingsRegex.Text <> "" Then
                 tmpTesOCR = IRWorkerClass.GetRegexExpression(Me.txtOCRSettingsRegex.Text, tmpTesOCR)
-                tmpTesOCR = IRWorkerClass.CleanupResults(tmpTesOCR, False)
+                tmpTesOCR = IRWorkerClass.CleanupResults(tmpTesOCR, False, "")
                 If IsNothing(tmpTesOCR) Then tmpTesOCR = ""
                 If tmpTesOCR = "" Then tmpConf = 0
             End If
@@ -211,7 +211,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-            ModCCP.WriteLog("tileRSSFeed_Click: " & ex.Message, 1)
+            WriteLog("tileRSSFeed_Click: " & ex.Message, 1)
         End Try
     End Sub
 

@@ -437,7 +437,7 @@ Partial Public Class frmMain
             GdViewer1.DisplayFromGdPicturePDF(GDcurrentPDF)
             pbarSearch.Value = 0
             pbarSearch.Visible = True
-            For Each ctl As Control In gboxIDentitySettings.Controls
+            For Each ctl As System.Windows.Forms.Control In gboxIDentitySettings.Controls
 
                 If TypeOf ctl Is CheckBoxX Then
                     chkBX = TryCast(ctl, CheckBoxX)

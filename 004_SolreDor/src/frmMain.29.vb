@@ -720,7 +720,7 @@ Partial Public Class frmMain
     ''' time column 3 differs from the previous row, so only adjacent rows share a heading. Each row
     ''' is "'text',count,page".
     ''' </summary>
-    Private Sub btnPrivacyExport_Click(sender As Object, e As EventArgs)
+    Private Sub btnPrivacyExport_Click(sender As Object, e As EventArgs) Handles btnPrivacyExport.Click
         Dim popmsg As String = "Privacy Infractions Report copied to your clipboard."
         Dim FullMessage, ctItems, CurrentItem As String
         Dim alertSymbol As Char = ChrW(&HF005)

@@ -16,7 +16,7 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
 #Region "Redact and Merge redact"
-    Private Sub ButtonItem17_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonItem17.Click
+    Private Sub ButtonItem17_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonItem17.Click, btnPrivacyBlackoutWord.Click, btnQCBlackoutWord.Click
         ' The call below uses the current selection as both the search and the replacement
         ' argument, so nothing is done without a selection.
         If GdViewer1.GetSelectedText.Length = 0 Then

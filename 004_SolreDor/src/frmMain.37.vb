@@ -50,7 +50,7 @@ Partial Public Class frmMain
             CurrentDoc.SourcePDF = ""
             strExt = ".pdf"
             ' Every "/" is removed from the generated output name, so none reaches the file name.
-            strFileName = Replace(mIndexFile.GetOutputString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\[date]-[Time]"), "/", "") 'This is the output filename without its extension.
+            strFileName = Replace(ModCCP.GetOutputString(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData) & "\[date]-[Time]", "", "", "", False, "1"), "/", "") 'This is the output filename without its extension.
 
             If strExt = ".pdf" Then
                 ' The first tree document is loaded only when the PDF holds no pages and DB

@@ -494,8 +494,11 @@ Partial Public Class frmMain
 
             ' Dividing a pixel position by the page's dots per inch gives inches. For example, 600
             ' px at 300 dpi gives 2.
-            Dim intImageXRes As Integer = myPages(inpage).xRes
-            Dim intImageYRes As Integer = myPages(inpage).yRes
+            Dim imageId As Integer = _gdPictureImaging.CreateGdPictureImageFromFile(inImage)
+            _gdPictureImaging.SelectPage(imageId, inpage)
+            Dim intImageXRes As Integer = _gdPictureImaging.GetHorizontalResolution(imageId)
+            Dim intImageYRes As Integer = _gdPictureImaging.GetVerticalResolution(imageId)
+            _gdPictureImaging.ReleaseGdPictureImage(imageId)
 
             Dim pageWidth As Single
             Dim pageHeight As Single

@@ -645,7 +645,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-            ModCCP.WriteLog("GetRegexHits: " & ex.Message, 1)
+            WriteLog("GetRegexHits: " & ex.Message, 1)
             Return -1
 
         End Try
@@ -744,7 +744,7 @@ Partial Public Class frmMain
     End Sub
 
 
-    Private Sub btnCGotoHome_Click(sender As Object, e As EventArgs) Handles TabHomeDashboard.Click
+    Private Sub btnCGotoHome_Click(sender As Object, e As EventArgs) Handles TabHomeDashboard.Click, btnQCDashboard.Click
         Try
             CollapseMenuPanel()
             tabMain.SelectedTab = TabItemWatch

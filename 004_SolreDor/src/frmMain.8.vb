@@ -169,11 +169,13 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub rbOCRUseGoogle_CheckedChanged(sender As Object, e As EventArgs) Handles _
-        rbOCRHighestConfidence.CheckedChanged, rbOCRUseLanmeRix.CheckedChanged, rbOCRUseGoogle.CheckedChanged
-        ' One handler serves all three radios. If none is checked the mode falls back to
+        rbOCRHighestConfidence.CheckedChanged, rbOCRUseLanmeRix.CheckedChanged, rbOCRUseGoogle.CheckedChanged, rbOCRUseDocuFi.CheckedChanged
+        ' One handler serves all four radios. If none is checked the mode falls back to
         ' "tesseract", the same mode rbOCRUseGoogle selects.
         If rbOCRUseLanmeRix.Checked = True Then
             OCRSettings.OCRMode = "lanmerix"
+        ElseIf rbOCRUseDocuFi.Checked = True Then
+            OCRSettings.OCRMode = "docufi"
         ElseIf rbOCRUseGoogle.Checked = True Then
             OCRSettings.OCRMode = "tesseract"
         ElseIf rbOCRHighestConfidence.Checked = True Then

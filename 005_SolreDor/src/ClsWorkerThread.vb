@@ -64,6 +64,69 @@ Partial Public Class clsWorkerThread
     Dim threadPages(2500) As PageResults '4/3/2019 increase from 1000 image max to 2500 threadPages
     Dim MiningProps(25) As MiningDef
 
+    <Flags>
+    Enum ProcFlags
+        Stopped = 0
+        Processing = 1
+    End Enum
+
+    <Flags>
+    Enum ThreadGroups
+        Group1 = 0
+        Group2 = 1
+        Group3 = 2
+        Group4 = 3
+        Group5 = 4
+        Group6 = 5
+        Group7 = 6
+    End Enum
+
+    ''' <summary>
+    ''' Value type: an item read back from files is a copy, so changes must be written back into the
+    ''' list to take effect.
+    ''' </summary>
+    Structure BatchItems
+        Public GUIID As String
+        Public infilename As String
+        Public sourcefile As String
+        Public outFile As String
+        Public PDFFile As String
+        Public OriginalPDFFile As String
+        Public ImageFile As String
+        Public ThumbFile As String
+        Public xmlFile As String
+        Public ProcessCount As Int16
+        Public TotalSeconds As Decimal
+        Public isNewFile As Boolean
+        Public isQaFile As Boolean
+        Public isUpdateFile As Boolean
+        Public UpdatePDFTitle As String
+        Public DocumentTitle As String
+        Public Success As Boolean
+        Public ProfileName As String
+        Public ProfileIndex As Integer
+        Public PageCount As Integer
+        Public originalDocTypeIndex As Integer
+        Public EmailTo As String
+        Public Thread As String
+        Public lvofficerow As ListViewItem 'OfficeRow
+        Public docType As String
+        Public prdDateTime As DateTime
+        Public inPath As String
+        Public outPath As String
+        Public WithExtractImages As Boolean
+        Public LoadError As Boolean
+        Public ScannerSelected As String
+        Public ScannerResolution As String
+        Public redacttasks As String
+        Public LoadErrorDescription As String
+        Public LastSteps As String
+        Public MonoFile As String
+        Public MonoPDF As String
+    End Structure
+
+    Public Delegate Sub UpdateUIHandler(ThreadID As Integer, strText As String)
+
     Private m_CurrentImage As Integer 'array index 0-?
 
     Private mvarCoverPage As String 'Cover Page Name

@@ -228,10 +228,10 @@ Module ModuleComm
                 sysMonth = Month(sysDate)
             End If
 
-            If Day(sysDate) < 10 Then
-                sysDay = "0" & Day(sysDate)
+            If DateAndTime.Day(sysDate) < 10 Then
+                sysDay = "0" & DateAndTime.Day(sysDate)
             Else
-                sysDay = Day(sysDate)
+                sysDay = DateAndTime.Day(sysDate)
             End If
 
             Return (Year(sysDate) & "-" & sysMonth & "-" & sysDay)

@@ -63,10 +63,10 @@ Partial Public Class clsWorkerThread
 
             year1 = CStr(Year(d))
 
-            If Day(d) < 10 Then
-                day1 = "0" & CStr(Day(d))
+            If DateAndTime.Day(d) < 10 Then
+                day1 = "0" & CStr(DateAndTime.Day(d))
             Else
-                day1 = Day(d)
+                day1 = DateAndTime.Day(d)
             End If
 
             datestr = CStr(Year(d)) & "-" & Month1 & "-" & day1
@@ -461,10 +461,10 @@ Partial Public Class clsWorkerThread
                 Month1 = Month(d)
             End If
 
-            If Day(d) < 10 Then
-                Day1 = "0" & CStr(Day(d))
+            If DateAndTime.Day(d) < 10 Then
+                Day1 = "0" & CStr(DateAndTime.Day(d))
             Else
-                Day1 = Day(d)
+                Day1 = DateAndTime.Day(d)
             End If
 
             Datestr = CStr(Year(d)) & "-" & Month1 & "-" & Day1

@@ -280,9 +280,9 @@ Partial Public Class clsWorkerThread
                             threadPages(pnum).RegexResults = ""
                             threadPages(pnum).Confidence = ""
                             threadPages(pnum).TesseractOCR = ""
-                            threadPages(pnum).DocuFiOCR = ""
+                            threadPages(pnum).LanmeRixOCR = ""
                             threadPages(pnum).TesseractConfidence = ""
-                            threadPages(pnum).DocuFiConfidence = ""
+                            threadPages(pnum).LanmeRixConfidence = ""
                             threadPages(pnum).OCRText = ""
                         Next
                         myBatchItem.LastSteps &= "Backup,"
@@ -442,18 +442,18 @@ Partial Public Class clsWorkerThread
                             Else
                                 myBatchItem.LastSteps &= "TextMining,"
                                 ' "dual" is tested first, so a mode naming several engines
-                                ' runs both readers, and readOK then holds only the DocuFi
+                                ' runs both readers, and readOK then holds only the LanmeRix
                                 ' result. Any unrecognised mode falls back to Tesseract.
                                 If OCRSettings.OCRMode.ToLower.Contains("dual") Then
                                     readOK = ReadOCRTessThreadMiningZones(myBatchItem.ImageFile, pages, MiningProps(_ThreadId).Fields)
-                                    readOK = ReadDocuFiOCRMiningZones(myBatchItem.ImageFile, pages, MiningProps(_ThreadId).Fields, strMsgTemp, pgProg)
+                                    readOK = ReadLanmeRixOCRMiningZones(myBatchItem.ImageFile, pages, MiningProps(_ThreadId).Fields, strMsgTemp, pgProg)
                                     GetBestOCRResults(MiningProps(_ThreadId).Fields, 1)
                                 ElseIf OCRSettings.OCRMode.ToLower.Contains("tesseract") Then
                                     readOK = ReadOCRTessThreadMiningZones(myBatchItem.ImageFile, pages, MiningProps(_ThreadId).Fields)
-                                ElseIf OCRSettings.OCRMode.ToLower.Contains("docufi") Then
-                                    ' DocuFi-only mode reads page 1 only, while the Tesseract
+                                ElseIf OCRSettings.OCRMode.ToLower.Contains("lanmerix") Then
+                                    ' LanmeRix-only mode reads page 1 only, while the Tesseract
                                     ' calls pass the full page count.
-                                    readOK = ReadDocuFiOCRMiningZones(myBatchItem.ImageFile, 1, MiningProps(_ThreadId).Fields, strMsgTemp, pgProg)
+                                    readOK = ReadLanmeRixOCRMiningZones(myBatchItem.ImageFile, 1, MiningProps(_ThreadId).Fields, strMsgTemp, pgProg)
                                 Else
                                     readOK = ReadOCRTessThreadMiningZones(myBatchItem.ImageFile, pages, MiningProps(_ThreadId).Fields)
                                 End If

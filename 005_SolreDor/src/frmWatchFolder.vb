@@ -52,7 +52,7 @@ Partial Class frmWatchFolder
     ''' Class-level Dim fields are Private. This stays Nothing until assigned, and any member
     ''' call before then throws NullReferenceException.
     ''' </summary>
-    Dim IRServices As EldaDorAPI
+    Dim IRServices As New EldaDorAPI
 
     ''' <summary>
     ''' Starts False for each new form instance.

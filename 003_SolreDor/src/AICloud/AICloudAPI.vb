@@ -2,7 +2,6 @@ Imports System.Text
 Imports RestSharp
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Imports System.Xml.Serialization
 Imports System.IO
 Imports System.Xml
 Imports System.Xml.Linq

@@ -1,0 +1,137 @@
+using System;
+using System.IO;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>A growable byte array; the base of the families' byte buffers (data in [0, Count)).</summary>
+	internal class ByteArrayBuilder {
+		protected byte[] data;
+		protected int count;
+
+		public ByteArrayBuilder() : this(256) { }
+		public ByteArrayBuilder(int capacity) { data = new byte[Math.Max(16, capacity)]; }
+
+		protected void Ensure(int size) {
+			if (size <= data.Length) return;
+			byte[] bigger = new byte[Math.Max(size, data.Length * 2)];
+			Buffer.BlockCopy(data, 0, bigger, 0, count);
+			data = bigger;
+		}
+		public void Append(byte[] bytes, int offset, int length) {
+			if (bytes == null || length <= 0) return;
+			Ensure(count + length);
+			Buffer.BlockCopy(bytes, offset, data, count, length);
+			count += length;
+		}
+		public void Append(byte[] bytes) { if (bytes != null) Append(bytes, 0, bytes.Length); }
+		public void AppendByte(byte b) { Ensure(count + 1); data[count++] = b; }
+		public void SetBytes(byte[] bytes, int length) { count = 0; if (bytes != null) Append(bytes, 0, Math.Min(length, bytes.Length)); }
+		public void ClearBytes() { count = 0; }
+		public byte[] Copy() { byte[] r = new byte[count]; Buffer.BlockCopy(data, 0, r, 0, count); return r; }
+		public byte[] CopyFrom(int offset) {
+			offset = Math.Max(0, Math.Min(offset, count));
+			byte[] r = new byte[count - offset]; Buffer.BlockCopy(data, offset, r, 0, r.Length); return r;
+		}
+		/// <summary>Drops the first n bytes.</summary>
+		public void RemoveStart(int n) {
+			n = Math.Max(0, Math.Min(n, count));
+			Buffer.BlockCopy(data, n, data, 0, count - n);
+			count -= n;
+		}
+	}
+
+	/// <summary>The async family's request/response body buffer of the service clients.</summary>
+	internal sealed class ByteBuffer2 : ByteArrayBuilder {
+		public ByteBuffer2() { }
+
+		public byte[] b() { return Copy(); }
+		public byte[] GetBytes() { return Copy(); }
+		/// <summary>The buffer's own array (valid up to GetLength()).</summary>
+		public byte[] GetBuffer() { return data; }
+		public byte[] T() { return data; }
+		public int r() { return count; }
+		public int GetLength() { return count; }
+		public int Size() { return count; }
+		/// <summary>The bytes from offset on.</summary>
+		public byte[] Y(int offset) { return CopyFrom(offset); }
+		public void C(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
+		public void v(string text) { count = 0; C(text); }
+		public void I(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
+		public void Load(byte[] bytes) { I(bytes); }
+		public void p(byte[] bytes, int length) { SetBytes(bytes, length); }
+		public void J(byte[] bytes, int length) { Append(bytes, 0, length); }
+		public void T(byte b) { AppendByte(b); }
+		/// <summary>Makes the buffer length bytes long (zeroed), to be filled in place through T().</summary>
+		public void M(int length) { count = 0; Ensure(length); Array.Clear(data, 0, length); count = length; }
+		public void n(int length) { RemoveStart(length); }
+		public void l() { count = 0; }
+		public void Reset() { count = 0; }
+	}
+
+	/// <summary>The async family's byte buffer of the codec, gzip and HTTP code.</summary>
+	internal sealed class ByteBuffer3 : ByteArrayBuilder {
+		public ByteBuffer3() { }
+		public ByteBuffer3(int capacity) : base(capacity) { }
+
+		public void C(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
+		public void p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
+		public void J(byte[] bytes) { Append(bytes); }
+		public void dj(byte b) { AppendByte(b); }
+		public void n(byte b) { AppendByte(b); }
+		public void S(byte b) { AppendByte(b); }
+		public void S(int b) { AppendByte((byte)b); }
+		public int H() { return count; }
+		public byte Z(int index) { return data[index]; }
+		public byte[] C() { return Copy(); }
+		public byte[] M() { return Copy(); }
+		public byte[] r() { return Copy(); }
+		public byte[] ToArray() { return Copy(); }
+		public byte[] ev(int offset) { return CopyFrom(offset); }
+		/// <summary>The bytes as chars one for one.</summary>
+		public string K() { return TextFormat.Raw(data, 0, count); }
+		public void I() { count = 0; }
+		public void x() { count = 0; }
+		public void p() { count = 0; }
+
+		/// <summary>True when data starts with prefix.</summary>
+		public static bool C(byte[] data, byte[] prefix) {
+			if (data == null || prefix == null || data.Length < prefix.Length) return false;
+			for (int i = 0; i < prefix.Length; i++) if (data[i] != prefix[i]) return false;
+			return true;
+		}
+		/// <summary>The first index of pattern in data, or -1.</summary>
+		public static int e(byte[] data, byte[] pattern) {
+			if (data == null || pattern == null) return -1;
+			for (int i = 0; i + pattern.Length <= data.Length; i++) {
+				int k = 0;
+				while (k < pattern.Length && data[i + k] == pattern[k]) k++;
+				if (k == pattern.Length) return i;
+			}
+			return -1;
+		}
+		public static bool S(byte[] a, byte[] b) {
+			if (a == null || b == null) return a == b;
+			if (a.Length != b.Length) return false;
+			for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
+			return true;
+		}
+	}
+
+	/// <summary>The sync family's byte buffer (request bodies).</summary>
+	internal sealed class ByteBuffer : ByteArrayBuilder {
+		public ByteBuffer() { }
+
+		public void Append(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
+		public void AppendNumber(long value) { Append(value.ToString()); }
+		public void C(byte[] bytes) { Set(bytes); }
+		public void Set(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
+		public void SetData(byte[] bytes) { Set(bytes); }
+		public void SetText(string text) { count = 0; Append(text); }
+		public void Clear() { count = 0; }
+		public void q() { count = 0; }
+		public int Length() { return count; }
+		public int l() { return count; }
+		public byte[] ToArray() { return Copy(); }
+		public byte[] v() { return Copy(); }
+	}
+}

@@ -1,0 +1,62 @@
+using System;
+using System.Collections;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	/// <summary>Waits and signals on a lock object, hashtable access and socket end points (async family).</summary>
+	internal static class CollectionUtil {
+		/// <summary>Waits on obj until signalled or ms pass; the task is already complete when it returns.</summary>
+		public static Task n(object obj, int ms) { Wait(obj, ms); return Task.FromResult(0); }
+		public static void Wait(object obj, int ms) { lock (obj) Monitor.Wait(obj, ms); }
+		/// <summary>Wakes every waiter on obj (or sets it when it is a wait handle).</summary>
+		public static void Signal(object obj) {
+			if (obj is EventWaitHandle handle) { handle.Set(); return; }
+			lock (obj) Monitor.PulseAll(obj);
+		}
+		public static void i(object obj) { Signal(obj); }
+		public static object D(Hashtable table, object key) { return table[key]; }
+		public static void j(Hashtable table, object key, object value) { table[key] = value; }
+		public static void Put(Hashtable table, string key, string value) { table[key] = value; }
+		public static IEnumerator p(IEnumerable items) { return items.GetEnumerator(); }
+		public static string GetAddress(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Address.ToString(); }
+		public static int GetPort(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Port; }
+		public static string GetHostName() { return Dns.GetHostName(); }
+	}
+
+	/// <summary>The sync family's counterpart of CollectionUtil.</summary>
+	internal static class ObjectHelper {
+		public static void H(object obj, int ms) { CollectionUtil.Wait(obj, ms); }
+		public static void PulseAll(object obj) { CollectionUtil.Signal(obj); }
+		public static object n(Hashtable table, object key) { return table[key]; }
+		public static void U(Hashtable table, object key, object value) { table[key] = value; }
+	}
+
+	/// <summary>Runs a task to its end from synchronous code.</summary>
+	internal static class AsyncHelper {
+		public static void J(Task task) { task.GetAwaiter().GetResult(); }
+		public static void RunSync(Task task) { task.GetAwaiter().GetResult(); }
+		public static T RunSync<T>(Task<T> task) { return task.GetAwaiter().GetResult(); }
+		public static void p<T>(Task<T> task) { task.GetAwaiter().GetResult(); }
+	}
+
+	internal static class MonotonicClock {
+		/// <summary>The current time in milliseconds since 1970 (UTC).</summary>
+		public static long v() { return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(); }
+		public static void g(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Buffer.BlockCopy(src, srcOffset, dst, dstOffset, count); }
+	}
+
+	/// <summary>The sync family's QUIC packet buffer (QuicConnection2): a ByteReader under the names its callers use.</summary>
+	internal sealed class PacketBuffer : ByteReader {
+		public PacketBuffer() { }
+		public PacketBuffer(byte[] data) : base(data) { }
+		public byte[] H() { return buf; }
+		public int S() { return fnu; }
+		/// <summary>The bytes not yet read.</summary>
+		public int q() { return a(); }
+		public byte[] K() { return l(); }
+		public void VQ() { ResetBuffer(); }
+	}
+}

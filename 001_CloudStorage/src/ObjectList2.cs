@@ -1,0 +1,61 @@
+using System;
+using System.Collections;
+
+namespace CloudStorage {
+	/// <summary>The async family's object list (also used as a stack: I pushes, l pops, v tests for empty).</summary>
+	internal sealed class ObjectList2 : IEnumerable {
+		private readonly ArrayList items = new ArrayList();
+
+		public int Count { get { return items.Count; } }
+		public object this[int index] { get { return items[index]; } set { items[index] = value; } }
+		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
+
+		public void Add(object item) { items.Add(item); }
+		public void I(object item) { items.Add(item); }
+		public object H(int index) { return items[index]; }
+		/// <summary>Inserts item at index.</summary>
+		public void C(object item, int index) { items.Insert(index, item); }
+		/// <summary>Replaces the item at index.</summary>
+		public void v(object item, int index) { items[index] = item; }
+		public void a(int index) { items.RemoveAt(index); }
+		public void Remove(object item) { items.Remove(item); }
+		public int IndexOf(object item) { return items.IndexOf(item); }
+		public void Clear() { items.Clear(); }
+		/// <summary>True when the list is empty.</summary>
+		public bool v() { return items.Count == 0; }
+		/// <summary>Removes and returns the last item (null when empty).</summary>
+		public object l() {
+			if (items.Count == 0) return null;
+			object last = items[items.Count - 1];
+			items.RemoveAt(items.Count - 1);
+			return last;
+		}
+		public int C() { return items.Count; }
+		public object C(int index) { return items[index]; }
+	}
+
+	/// <summary>The sync family's object list (also a stack: e pushes, p pops, C tests for empty).</summary>
+	internal sealed class ObjectList : IEnumerable {
+		private readonly ArrayList items = new ArrayList();
+
+		public int Count { get { return items.Count; } }
+		public object this[int index] { get { return items[index]; } set { items[index] = value; } }
+		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
+
+		public void Add(object item) { items.Add(item); }
+		public void e(object item) { items.Add(item); }
+		public void Insert(object item, int index) { items.Insert(index, item); }
+		public void RemoveAt(int index) { items.RemoveAt(index); }
+		public void J(int index) { items.RemoveAt(index); }
+		public void Clear() { items.Clear(); }
+		public bool C() { return items.Count == 0; }
+		/// <summary>Removes and returns the last item (null when empty).</summary>
+		public object p() {
+			if (items.Count == 0) return null;
+			object last = items[items.Count - 1];
+			items.RemoveAt(items.Count - 1);
+			return last;
+		}
+		public Array ToArray(Type type) { return items.ToArray(type); }
+	}
+}

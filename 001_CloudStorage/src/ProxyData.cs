@@ -1,0 +1,67 @@
+using System;
+
+namespace CloudStorage {
+	/// <summary>
+	/// The HTTP proxy settings of the async family: server, port, credentials, authorization scheme
+	/// (0 Basic, 1 Digest, 2 Proprietary, 3 None, 4 NTLM, 5 Negotiate) and SSL mode (0 automatic, 1 always,
+	/// 2 never, 3 tunnel); k holds a ready Proxy-Authorization value.
+	/// </summary>
+	internal sealed class ProxyData {
+		private static readonly string[] SchemeNames = { "Basic", "Digest", "Proprietary", "None", "NTLM", "Negotiate" };
+		private string server = "";
+		private int port = 80;
+		private string user = "";
+		private string password = "";
+		private int authScheme;
+		private int sslMode;
+		private bool autoDetect;
+		private bool enabled = true;
+		private string servicePrincipal = "";
+		public string k = "";
+
+		public string GetServer() { return server; }
+		public string D() { return server; }
+		public void Y(string value) { server = value ?? ""; }
+		public int GetPort() { return port; }
+		public int l() { return port; }
+		public void p(int value) { port = value; }
+		public string GetUser() { return user; }
+		public string o() { return user; }
+		public void M(string value) { user = value ?? ""; }
+		public string GetPassword() { return password; }
+		public string q() { return password; }
+		public void W(string value) { password = value ?? ""; }
+		public bool IsAutoDetect() { return autoDetect; }
+		public bool F() { return autoDetect; }
+		public int v() { return authScheme; }
+		/// <summary>The authorization scheme's name.</summary>
+		public string p() { return authScheme >= 0 && authScheme < SchemeNames.Length ? SchemeNames[authScheme] : authScheme.ToString(); }
+		/// <summary>The SSL mode for a request; automatic means a tunnel for https and plain for http.</summary>
+		public int v(bool https) { return sslMode == 0 ? (https ? 3 : 2) : sslMode; }
+		/// <summary>Whether the proxy is used for the current request (false when the host is bypassed).</summary>
+		public void n(bool value) { enabled = value; }
+		public string T() { return servicePrincipal; }
+
+		/// <summary>
+		/// True when host is in the bypass list (entries split by ';' or ',', '*' wildcards, "&lt;local&gt;" for
+		/// names without a dot).
+		/// </summary>
+		public static bool C(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
+		public static bool IsBypassed(string host, int port, string bypassList) {
+			if (string.IsNullOrEmpty(bypassList) || string.IsNullOrEmpty(host)) return false;
+			foreach (string raw in bypassList.Split(';', ',')) {
+				string entry = raw.Trim();
+				if (entry.Length == 0) continue;
+				if (entry.Equals("<local>", StringComparison.OrdinalIgnoreCase)) { if (host.IndexOf('.') < 0) return true; continue; }
+				int colon = entry.LastIndexOf(':');
+				if (colon > 0 && int.TryParse(entry.Substring(colon + 1), out int entryPort)) {
+					if (entryPort != port) continue;
+					entry = entry.Substring(0, colon);
+				}
+				string pattern = "^" + System.Text.RegularExpressions.Regex.Escape(entry).Replace("\\*", ".*") + "$";
+				if (System.Text.RegularExpressions.Regex.IsMatch(host, pattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase)) return true;
+			}
+			return false;
+		}
+	}
+}

@@ -1,0 +1,148 @@
+using System;
+using System.Collections.Generic;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>
+	/// The async family's mutable string: one text under the many names that its callers use (set, append, test,
+	/// cut, encode). Index results are -1 when not found; lengths are in chars.
+	/// </summary>
+	internal sealed class TextBuffer2 {
+		private readonly StringBuilder sb = new StringBuilder();
+
+		public TextBuffer2() { }
+		public TextBuffer2(string text) { sb.Append(text); }
+
+		public override string ToString() { return sb.ToString(); }
+
+		// ---- read ----
+		public string K() { return sb.ToString(); }
+		public string r() { return sb.ToString(); }
+		public string GetText() { return sb.ToString(); }
+		public string GetValue() { return sb.ToString(); }
+		public string Value() { return sb.ToString(); }
+		public string AsString() { return sb.ToString(); }
+		public string ToText() { return sb.ToString(); }
+		public string GetRaw() { return sb.ToString(); }
+		public int W() { return sb.Length; }
+		public int Length() { return sb.Length; }
+		public int GetLength() { return sb.Length; }
+		public char eb(int index) { return sb[index]; }
+		public string ek(int start) { return start >= sb.Length ? "" : sb.ToString(start, sb.Length - start); }
+		/// <summary>The text as a number (0 when it is not one).</summary>
+		public long a() { return TextFormat.ParseLong(sb.ToString()); }
+		public long o() { return a(); }
+		/// <summary>The text's UTF-8 bytes.</summary>
+		public byte[] ToBytes() { return Encoding.UTF8.GetBytes(sb.ToString()); }
+		/// <summary>The text after mode 4 (trimmed), as sent in a request.</summary>
+		public string Normalize(int mode) { x(); return sb.ToString(); }
+
+		// ---- set ----
+		public void S(string text) { sb.Clear(); sb.Append(text); }
+		public void Set(string text) { S(text); }
+		public void SetText(string text) { S(text); }
+		public void Assign(string text) { S(text); }
+		public void MakeString(string text) { S(text); }
+		/// <summary>Sets the text to raw chars (bytes) read as UTF-8.</summary>
+		public void b(string raw) { S(StringUtil2.Utf8FromRaw(raw)); }
+		/// <summary>Sets the text to the first count chars of text.</summary>
+		public void a(string text, int count) { S(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
+		public void eG(TextBuffer2 other) { S(other == null ? "" : other.K()); }
+		public void AssignBytes(byte[] data) { S(data == null ? "" : Encoding.UTF8.GetString(data)); }
+		public void I(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
+		public void I(long value) { S(value.ToString()); }
+		public void I() { sb.Clear(); }
+		public void Format(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
+		public void SetFormat(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
+		/// <summary>Fills the text with count copies of c (used to mask a secret of that length).</summary>
+		public void p(int count, char c) { S(new string(c, Math.Max(0, count))); }
+		public void Clear() { sb.Clear(); }
+		public void Reset() { sb.Clear(); }
+		public void D() { sb.Clear(); }
+
+		// ---- append ----
+		public void Append(string text) { sb.Append(text); }
+		public void Append(char c) { sb.Append(c); }
+		public void Append(long value) { sb.Append(value); }
+		public void Append(object value) { sb.Append(value); }
+		public void AppendText(string text) { sb.Append(text); }
+		public void Cat(string text) { sb.Append(text); }
+		public void Cat(char c) { sb.Append(c); }
+		public void v(string text) { sb.Append(text); }
+		public void n(string text) { sb.Append(text); }
+		public void AppendChar(char c) { sb.Append(c); }
+		public void eu(char c) { sb.Append(c); }
+		public void r(char c) { sb.Append(c); }
+		public void n(byte[] data) { if (data != null) e(data, data.Length); }
+		public void AppendInt(int value) { sb.Append(value); }
+		public void AppendNumber(long value) { sb.Append(value); }
+		public void J(long value) { sb.Append(value); }
+		public void M(int value) { sb.Append(value); }
+		public void AppendEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
+		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
+		public void CatEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
+		public void eO(string text) { sb.Append(TextFormat.UrlEncode(text)); }
+		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
+		public void M(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
+		public void Write(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
+		public void Write(object value) { sb.Append(value); }
+		/// <summary>Appends count bytes as chars one for one.</summary>
+		public void e(byte[] data, int count) { sb.Append(TextFormat.Raw(data, 0, count)); }
+		public void e(byte[] data) { if (data != null) e(data, data.Length); }
+		/// <summary>Appends the bytes in base64.</summary>
+		public void ep(byte[] data) { if (data != null) sb.Append(Convert.ToBase64String(data)); }
+		/// <summary>Appends a hex dump of the bytes, 16 to a line.</summary>
+		public void er(byte[] data) {
+			if (data == null) return;
+			for (int i = 0; i < data.Length; i += 16) {
+				int n = Math.Min(16, data.Length - i);
+				for (int k = 0; k < n; k++) sb.Append(data[i + k].ToString("X2")).Append(' ');
+				sb.Append("\r\n");
+			}
+		}
+		/// <summary>printf-style formatting to a new string.</summary>
+		public static string eQ(string format, long first, long second) { return TextFormat.Printf(format, first, second); }
+
+		// ---- search and compare ----
+		public bool Contains(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal) >= 0; }
+		public bool eJ(string text) { return Contains(text); }
+		public bool ContainsText(string text) { return sb.ToString().IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0; }
+		public int ed(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal); }
+		public int b(string text, int start) { return start > sb.Length ? -1 : sb.ToString().IndexOf(text, start, StringComparison.Ordinal); }
+		public int ea(string text) { return sb.ToString().LastIndexOf(text, StringComparison.Ordinal); }
+		public int eM(char c) { return sb.ToString().IndexOf(c); }
+		public int el(char c) { return sb.ToString().LastIndexOf(c); }
+		public bool eQ(string prefix) { return sb.ToString().StartsWith(prefix, StringComparison.Ordinal); }
+		public bool ee(string suffix) { return sb.ToString().EndsWith(suffix, StringComparison.Ordinal); }
+		public bool EndsWith(string suffix) { return ee(suffix); }
+		public bool ev(string text) { return sb.ToString() == text; }
+		public bool IsEqual(string text) { return sb.ToString() == text; }
+		public bool Z(string text) { return string.Equals(sb.ToString(), text, StringComparison.OrdinalIgnoreCase); }
+		public bool EqualsText(string text) { return Z(text); }
+		public bool Matches(string text) { return Z(text); }
+
+		// ---- change in place ----
+		/// <summary>Drops the first count chars.</summary>
+		public void C(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
+		public void eX(int start) { C(start); }
+		/// <summary>Keeps the chars from start up to (not including) end.</summary>
+		public void n(int start, int end) {
+			string s = sb.ToString();
+			start = Math.Max(0, Math.Min(start, s.Length));
+			end = Math.Max(start, Math.Min(end, s.Length));
+			S(s.Substring(start, end - start));
+		}
+		/// <summary>Cuts the text to length chars.</summary>
+		public void et(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
+		public void x() { S(sb.ToString().Trim()); }
+		public void Y() { x(); }
+		/// <summary>Lower case (callers compare lower-cased copies).</summary>
+		public void b() { S(sb.ToString().ToLowerInvariant()); }
+		/// <summary>Replaces a leading prefix with replacement.</summary>
+		public void r(string prefix, string replacement) {
+			if (!string.IsNullOrEmpty(prefix) && eQ(prefix)) { sb.Remove(0, prefix.Length); sb.Insert(0, replacement); }
+		}
+		/// <summary>URL-decodes the text in place.</summary>
+		public void T() { S(TextFormat.UrlDecode(sb.ToString())); }
+	}
+}

@@ -1,0 +1,37 @@
+-- Schema of the program's Access (.mdb) databases, as the Jet stand-in (stubs/JetOleDb, SQLite) creates a
+-- new one: settings/profiles, index profiles and index, and the Access audit DB. Empty tables.
+CREATE TABLE DocType (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, SampleFile TEXT, SourceFolder TEXT,
+  DestinationFolder TEXT, BackupFolder TEXT, FileRenameString TEXT, FolderString TEXT, WorkflowName TEXT,
+  MineBarcodes BIT DEFAULT 0, MineText BIT DEFAULT 0, SearchablePDF BIT DEFAULT 0, SplitFiles BIT DEFAULT 0,
+  SaveXML BIT DEFAULT 0, SaveCSV BIT DEFAULT 0, MoveToBackup BIT DEFAULT 0, RejectOnQAIssues BIT DEFAULT 0,
+  SaveToDITClouds BIT DEFAULT 0, WatchDITC BIT DEFAULT 0, EmailFile BIT DEFAULT 0, QAConfidence INTEGER DEFAULT 0,
+  SplitCount INTEGER DEFAULT 0, AnchorString TEXT, AnchorLeft INTEGER, AnchorTop INTEGER, AnchorX INTEGER,
+  AnchorY INTEGER, AnchorWidth INTEGER, AnchorHeight INTEGER);
+CREATE TABLE DocTypeZones (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, ZoneNumber INTEGER,
+  FieldName TEXT, ZoneLocation TEXT, RegexRule TEXT, OCRChars TEXT, OCRRegion TEXT, Page INTEGER);
+CREATE TABLE PrivacyScripts (ID INTEGER PRIMARY KEY AUTOINCREMENT, PatternName TEXT, WorkflowName TEXT,
+  Description TEXT, RedactionScript TEXT, Active BIT DEFAULT 1, Visible BIT DEFAULT 1, Masking TEXT,
+  Replacement TEXT, Tasktype TEXT DEFAULT 'regex');
+CREATE TABLE AuditSettings (AuditInfractions INTEGER, AuditDetails INTEGER, PrivacyMethod INTEGER);
+CREATE TABLE CloudStorage (ID INTEGER PRIMARY KEY AUTOINCREMENT, CloudName TEXT, CloudType TEXT, IOType TEXT,
+  Field1 TEXT, Field2 TEXT, Field3 TEXT, Field4 TEXT);
+CREATE TABLE Connections (ID INTEGER PRIMARY KEY AUTOINCREMENT, ConnectionName TEXT, DBType TEXT, ServerName TEXT,
+  DatabaseName TEXT, LoginName TEXT, LoginPassword TEXT, DSNName TEXT, TableName TEXT, AccessDB TEXT,
+  InternalProfiles BIT DEFAULT 0);
+CREATE TABLE dbindex (ID INTEGER PRIMARY KEY AUTOINCREMENT, IndexName TEXT, FieldName TEXT, DataType TEXT,
+  DefaultValue TEXT, ShowUI BIT DEFAULT 0, DisplayName TEXT, InputBoxType TEXT, Required BIT DEFAULT 0,
+  AllowModify BIT DEFAULT 0, DisplayOrder INTEGER DEFAULT 0, DropDownSourceTable TEXT, DropDownTextField TEXT,
+  DropDownValueField TEXT, DropDownAllowAddNew BIT DEFAULT 0, AllowedCharacters TEXT, RegexRule TEXT);
+CREATE TABLE SearchFilters (ID INTEGER PRIMARY KEY AUTOINCREMENT, FilterName TEXT, SQLString TEXT, DBName TEXT);
+CREATE TABLE Documents (ID INTEGER PRIMARY KEY AUTOINCREMENT, Title TEXT, DocType TEXT, FilePath TEXT, UniqueID TEXT);
+CREATE TABLE dbLanguage (ID TEXT PRIMARY KEY, FormObj TEXT, English TEXT, Dutch TEXT, German TEXT, French TEXT,
+  Spanish TEXT, Russian TEXT, Norwegian TEXT, Greek TEXT);
+CREATE TABLE DocsProcessed (ID INTEGER PRIMARY KEY AUTOINCREMENT, FileName TEXT, SourceFile TEXT, UserEmail TEXT,
+  ProfileName TEXT, UniqueID TEXT, ParentID TEXT, PagesProcessedCount INTEGER DEFAULT 0, WorkFlow TEXT, DocType TEXT,
+  LastStep TEXT, Status TEXT, Description TEXT, ItemCount INTEGER DEFAULT 0, ExtractedText TEXT, OCRConfidence TEXT,
+  ExtractedBarcodes TEXT, BarcodeConfidence TEXT, FileRename TEXT, FolderName TEXT, CreatedDate DATETIME);
+CREATE TABLE FileInfractions (ID INTEGER PRIMARY KEY AUTOINCREMENT, SourcePath TEXT, DestPath TEXT, UserEmail TEXT,
+  InfractionCount INTEGER DEFAULT 0, InfractionTypes TEXT, UniqueID TEXT, Status TEXT, CreatedDate DATETIME, QCDate DATETIME);
+CREATE TABLE DetailedINfractions (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserEmail TEXT, PrivScript TEXT,
+  InfractionText TEXT, PageNumber INTEGER, ItemCount INTEGER, Location TEXT, FilePath TEXT, UniqueID TEXT,
+  InspectionDate DATETIME);
