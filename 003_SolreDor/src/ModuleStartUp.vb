@@ -1900,6 +1900,7 @@ Module ModuleStartUp
 
             ' Cleared on every load, so no index profile carries over from a previous profile.
             IndexProps.IndexProfileName = ""
+            IndexProps.IndexDBType = GetINISetting(InProfile, "Indexing", "IndexDBType")
 
 
 

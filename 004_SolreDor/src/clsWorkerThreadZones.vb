@@ -4,8 +4,9 @@ Imports GdPicture14
 Partial Public Class clsWorkerThread
 
     ''' <summary>
-    ''' Creates this worker's LanmeRix engine with its config, recognition and image handles, the
-    ''' ones CloseOCRThread releases. A failure is logged and leaves the handles at 0.
+    ''' Creates this worker's LanmeRix engine with its config, recognition, image and saver handles,
+    ''' which CloseOCRThread releases (the saver with the engine). A failure is logged and leaves
+    ''' the handles at 0.
     ''' </summary>
     Private Sub InitializeOCRThread()
         Try
@@ -16,6 +17,7 @@ Partial Public Class clsWorkerThread
             LoadNicomOptions()
             IROCR(_ThreadId).ocr_Create(IRCFGObj(_ThreadId), IRocrObj(_ThreadId))
             IROCR(_ThreadId).Img_Create(IRocrObj(_ThreadId), IRImgObj(_ThreadId))
+            IROCR(_ThreadId).Svr_Create(IRCFGObj(_ThreadId), 1, IRSVRObj(_ThreadId))
         Catch ex As Exception
             WriteThreadLog("InitializeOCRThread: " & ex.Message, 1)
         End Try
@@ -40,7 +42,6 @@ Partial Public Class clsWorkerThread
             For selPage = 1 To pagecount
                 Dim ocrText As String = ""
                 Dim ocrConf As String = ""
-                IROCR(_ThreadId).Img_SetPage(IRImgObj(_ThreadId), selPage - 1)
                 For x = 1 To 9
                     If IsNothing(inFields(x).zoneLocation) OrElse inFields(x).zoneLocation.Length <= 3 Then Continue For
                     GetZoneLocations(inFields(x).zoneLocation, x1, y1, x2, y2, zonePage, MiningProps(_ThreadId).AnchorLeft, MiningProps(_ThreadId).AnchorTop)
@@ -49,7 +50,7 @@ Partial Public Class clsWorkerThread
                     Dim lineText As String = ""
                     IROCR(_ThreadId).Img_DeleteAllBlocks(IRImgObj(_ThreadId))
                     IROCR(_ThreadId).Img_AddBlock(IRImgObj(_ThreadId), x1, y1, x2, y2, blkObj)
-                    IROCR(_ThreadId).Img_OCR(IRImgObj(_ThreadId), 0, -1, 0)
+                    IROCR(_ThreadId).Ocr_ProcessPages(IRImgObj(_ThreadId), IRSVRObj(_ThreadId), selPage - 1, 1, 0, 0)
                     For line = 0 To IROCR(_ThreadId).Blk_getLineCnt(blkObj) - 1
                         IROCR(_ThreadId).Blk_getLineText(blkObj, line, lineText)
                         zoneText &= If(zoneText = "", "", vbCrLf) & lineText

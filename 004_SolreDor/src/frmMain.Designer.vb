@@ -2596,6 +2596,7 @@ Partial Class frmMain
         Me.Label38.AutoSize = True
         Me.cmbScanResolution.Name = "cmbScanResolution"
         Me.cmbScanResolution.Size = New Size(200, 21)
+        Me.cmbScanResolution.Items.AddRange(New Object() {"200", "300", "400", "600"})
         Me.TabControlPanel24.Name = "TabControlPanel24"
         flp28.Name = "flp28"
         flp28.Dock = DockStyle.Fill
@@ -3538,6 +3539,7 @@ Partial Class frmMain
         Me.btnZoomSearchOut.Text = "Zoom Search Out"
         Me.cmbZoneSelector.Name = "cmbZoneSelector"
         Me.cmbZoneSelector.Size = New Size(200, 21)
+        Me.cmbZoneSelector.Items.AddRange(New Object() {"Zone 1", "Zone 2", "Zone 3", "Zone 4", "Zone 5"})
         Me.TabControlPanel36.Name = "TabControlPanel36"
         Me.PanelFolders.Dock = DockStyle.Fill
         Me.TabControlPanel36.Controls.Add(Me.PanelFolders)

@@ -57,6 +57,7 @@ Partial Public Class clsWorkerThread
                 Next
             Else
                 'item search mining where whitespace delimting items within a zone.If block completely read, then text within else expression is still block
+                TotalWordCount = 0
                 For line = 0 To LineCnt - 1
                     IROCR(_ThreadId).Blk_getLineText(inBlock, line, LineText)
                     Dim WordCnt As Integer = IROCR(_ThreadId).Blk_GetWordCnt(inBlock, line)

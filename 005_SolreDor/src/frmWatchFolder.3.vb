@@ -105,9 +105,9 @@ Partial Public Class frmWatchFolder
                             ' are skipped silently.
                             If AdvTreeDocTypes.Nodes.Item(0).Nodes(ProfileLoopCount).Checked Then
                                 WriteLog("CollectFolders: Advtreedoctypes node " + ProfileLoopCount.ToString() + " Is checked", 4)
-                                ' Destinations with the "CloudService: " prefix are not local
+                                ' Destinations with the "CloudService:" prefix are not local
                                 ' paths, so no folder is created for them.
-                                If Not MiningPropsArray(loopCtr).DestinationFolder.StartsWith("CloudService: ") Then
+                                If Not MiningPropsArray(loopCtr).DestinationFolder.StartsWith("CloudService:") Then
                                     WriteLog("CollectFolders: Checking dest folder existance on " + MiningPropsArray(loopCtr).DestinationFolder, 4)
                                     If System.IO.Directory.Exists(MiningPropsArray(loopCtr).DestinationFolder) = False Then
                                         System.IO.Directory.CreateDirectory(MiningPropsArray(loopCtr).DestinationFolder)

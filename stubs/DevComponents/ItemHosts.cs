@@ -12,7 +12,7 @@ namespace DevComponents.DotNetBar
     {
         readonly SubItemsCollection _items;
         internal ItemFlowPanel(SubItemsCollection items) { _items = items; items.Changed += (s, e) => RebuildItems(); RebuildItems(); }
-        public ItemFlowPanel() : this(new SubItemsCollection()) { }
+        protected ItemFlowPanel() : this(new SubItemsCollection()) { }
         internal SubItemsCollection ItemList => _items;
         internal void RebuildItems()
         {

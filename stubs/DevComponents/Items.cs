@@ -14,8 +14,7 @@ namespace DevComponents.DotNetBar
     {
         internal event EventHandler Changed;
         public void AddRange(BaseItem[] items) { foreach (var i in items) Add(i); }
-        public BaseItem this[string name] { get { foreach (var i in this) if (i.Name == name) return i; return null; } }
-        public bool Contains(string name) => this[name] != null;
+        public bool Contains(string name) { foreach (var i in this) if (i.Name == name) return true; return false; }
         protected override void InsertItem(int index, BaseItem item) { base.InsertItem(index, item); Changed?.Invoke(this, EventArgs.Empty); }
         protected override void SetItem(int index, BaseItem item) { base.SetItem(index, item); Changed?.Invoke(this, EventArgs.Empty); }
         protected override void RemoveItem(int index) { base.RemoveItem(index); Changed?.Invoke(this, EventArgs.Empty); }

@@ -67,8 +67,6 @@ namespace DevComponents.DotNetBar
     public class SuperTooltip : Component
     {
         readonly ToolTip _tip = new ToolTip();
-        public SuperTooltip() { }
-        public SuperTooltip(IContainer container) { container?.Add(this); }
         public void SetSuperTooltip(object target, SuperTooltipInfo info)
         {
             if (target is Control c)
@@ -119,8 +117,6 @@ namespace DevComponents.DotNetBar.Controls
     public class Flyout : Component
     {
         Form _popup;
-        public Flyout() { }
-        public Flyout(IContainer container) { container?.Add(this); }
         public Control Content { get; set; }
         public Control TargetControl { get; set; }
         public eFlyoutDisplayMode DisplayMode { get; set; }

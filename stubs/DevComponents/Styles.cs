@@ -45,11 +45,7 @@ namespace DevComponents.DotNetBar
     }
 
     /// <summary>Holds the application's DotNetBar style; only stores it.</summary>
-    public class StyleManager : Component
-    {
-        public StyleManager() { }
-        public StyleManager(IContainer container) { container?.Add(this); }
-    }
+    public class StyleManager : Component { }
 
     public enum eDotNetBarStyle { OfficeXP, Office2003, VS2005, Office2007, StyleManagerControlled, Windows7, Office2010, Metro, VS2012 = 8, OfficeMobile2014 = 9, Office2016 = 10 }
     public enum eCornerType { Inherit, Square, Rounded, Diagonal }

@@ -12,7 +12,6 @@ namespace DevComponents.DotNetBar
     public class TabsCollection<T> : Collection<T> where T : BaseItem
     {
         internal event EventHandler Changed;
-        public void AddRange(T[] items) { foreach (var i in items) Add(i); }
         protected override void InsertItem(int index, T item) { base.InsertItem(index, item); Changed?.Invoke(this, EventArgs.Empty); }
         protected override void SetItem(int index, T item) { base.SetItem(index, item); Changed?.Invoke(this, EventArgs.Empty); }
         protected override void RemoveItem(int index) { base.RemoveItem(index); Changed?.Invoke(this, EventArgs.Empty); }
@@ -47,20 +46,14 @@ namespace DevComponents.DotNetBar
         protected TabHost() { Controls.Add(_strip); }
         protected override void OnCreateControl() { base.OnCreateControl(); LinkPanels(); }
         internal abstract Collection<TabItemBase> AllTabs { get; }
-        internal event EventHandler SelectedChanged;
         protected void TabsChanged()
         {
             _strip.SuspendLayout();
             _strip.Controls.Clear();
             foreach (var t in AllTabs) { t.Host = this; var c = t.HostControl; c.Tag = t; _strip.Controls.Add(c); }
             _strip.ResumeLayout();
-            if (_pending >= 0 && _pending < AllTabs.Count) { Selected = AllTabs[_pending]; _pending = -1; }
             LinkPanels();
         }
-        int _pending = -1;
-        /// <summary>Selects the tab at index; an index set before the tabs are added waits for them (designer order).</summary>
-        protected void SelectIndex(int index) { if (index >= 0 && index < AllTabs.Count) SelectItem(AllTabs[index]); else _pending = index; }
-        protected int IndexOfSelected() => Selected == null ? -1 : AllTabs.IndexOf(Selected);
         protected override void OnControlAdded(ControlEventArgs e)
         {
             base.OnControlAdded(e);
@@ -92,7 +85,6 @@ namespace DevComponents.DotNetBar
             if (t == Selected) return;
             Selected = t;
             LinkPanels();
-            SelectedChanged?.Invoke(this, EventArgs.Empty);
         }
     }
     internal interface ITabPanel { BaseItem Item { get; } }
@@ -118,24 +110,16 @@ namespace DevComponents.DotNetBar
         TabItem _item;
         public TabItem TabItem { get => _item; set { _item = value; (Parent as TabHost)?.LinkPanels(); } }
         BaseItem ITabPanel.Item => TabItem;
-        public eDotNetBarStyle Style { get; set; }
     }
 
     public class TabControl : TabHost
     {
         readonly Collection<TabItemBase> _all = new Collection<TabItemBase>();
-        public TabControl()
-        {
-            Tabs.Changed += (s, e) => { _all.Clear(); foreach (var t in Tabs) _all.Add(t); TabsChanged(); };
-            SelectedChanged += (s, e) => SelectedTabChanged?.Invoke(this, EventArgs.Empty);
-        }
+        public TabControl() { Tabs.Changed += (s, e) => { _all.Clear(); foreach (var t in Tabs) _all.Add(t); TabsChanged(); }; }
         internal override Collection<TabItemBase> AllTabs => _all;
         public TabsCollection<TabItem> Tabs { get; } = new TabsCollection<TabItem>();
         public TabItem SelectedTab { get => Selected as TabItem; set { if (value != null) SelectItem(value); } }
-        public int SelectedTabIndex { get => IndexOfSelected(); set => SelectIndex(value); }
-        public event EventHandler SelectedTabChanged;
         public eTabStripStyle Style { get; set; }
-        public bool CanReorderTabs { get; set; }
     }
 
     public class SuperTabItem : TabItemBase { }
@@ -154,7 +138,6 @@ namespace DevComponents.DotNetBar
         internal override Collection<TabItemBase> AllTabs => _all;
         public SubItemsCollection Tabs { get; } = new SubItemsCollection();
         public SuperTabItem SelectedTab { get => Selected as SuperTabItem; set { if (value != null) SelectItem(value); } }
-        public int SelectedTabIndex { get => IndexOfSelected(); set => SelectIndex(value); }
     }
 
     /// <summary>A ribbon tab; its Panel (a RibbonPanel) shows while it is selected.</summary>
@@ -163,14 +146,7 @@ namespace DevComponents.DotNetBar
         public RibbonPanel Panel { get => AttachedControl as RibbonPanel; set => AttachedControl = value; }
     }
 
-    public class RibbonPanel : Panel, ITabPanel
-    {
-        RibbonTabItem _item;
-        public RibbonTabItem RibbonTabItem { get => _item; set { _item = value; (Parent as TabHost)?.LinkPanels(); } }
-        BaseItem ITabPanel.Item => RibbonTabItem;
-        public eDotNetBarStyle ColorSchemeStyle { get; set; }
-        public ElementStyle Style { get; } = new ElementStyle();
-    }
+    public class RibbonPanel : Panel { }
 
     public class RibbonControl : TabHost
     {
@@ -179,6 +155,5 @@ namespace DevComponents.DotNetBar
         internal override Collection<TabItemBase> AllTabs => _all;
         public SubItemsCollection Items { get; } = new SubItemsCollection();
         public RibbonTabItem SelectedRibbonTabItem { get => Selected as RibbonTabItem; set { if (value != null) SelectItem(value); } }
-        public eDotNetBarStyle Style { get; set; }
     }
 }

@@ -1,0 +1,106 @@
+Imports System.Windows.Forms
+Imports SolreDor
+Imports SolreDor.ModCCP
+Imports SolreDor.ModDB
+Imports SolreDor.ModuleStartUp
+
+''' <summary>
+''' The main window's controls, used as a user does, reach the program's handlers (issues 3 and 9).
+''' </summary>
+Public Class FormHandlerTests
+    <Fact>
+    Public Sub NavigationButtonsSwitchAreasAndTheWatchScreenOpensInsideTheMainWindow()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.btnQCDashboard.PerformClick()
+                      Assert.Same(f.TabItemWatch, f.tabMain.SelectedTab)
+                      f.btnQCViewer.PerformClick()
+                      Assert.Same(f.TabItemAnnotations, f.tabMain.SelectedTab)
+                      Assert.Same(f.TabLeftQC, f.TabControlLeft.SelectedTab)
+                      f.TabItemWatching.PerformClick()
+                      Dim watch As frmWatchFolder = f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
+                      Assert.True(watch.Visible)
+                      Assert.Same(f.TabItemWatch, f.tabMain.SelectedTab)
+                  End Using
+              End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SettingsControlsChangeTheProgramsSettings()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.rbOCRUseDocuFi.Checked = True
+                      Assert.Equal("docufi", OCRSettings.OCRMode)
+                      f.comboPDFEncryption.SelectedIndex = 1
+                      Assert.Equal(1, CInt(PDFSettings.PDFEncryptType))
+                      f.txtDocTypeDestFolder.Text = "/tmp/released"
+                      Assert.Equal("/tmp/released", MiningProps.DestinationFolder)
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>A saved profile appears in the doc-type tree; clicking it opens it for editing.</summary>
+    <Fact>
+    Public Sub DocTypeTreeOpensASavedProfileForEditing()
+        Dim name As String = "Profile" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      Dim props As New MiningDef With {.DocumentType = name, .DestinationFolder = "/tmp/" & name}
+                      Assert.True(DBCreateProfileSettings(name, "", props))
+                      f.btnRefreshProfiles.PerformClick()
+                      Dim node = f.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Single(Function(n) n.Text = name)
+                      node.PerformClick()
+                      Assert.Equal(name, f.lblProfileName.Text)
+                      Assert.Equal("/tmp/" & name, f.txtDocTypeDestFolder.Text)
+                      Assert.True(f.txtDocTypeDestFolder.Enabled)
+                      ' an unsaved edit is dropped when the profile is opened for editing again
+                      f.txtDocTypeDestFolder.Text = "/tmp/elsewhere"
+                      f.btnDocTypeEdit.PerformClick()
+                      Assert.Equal("/tmp/" & name, f.txtDocTypeDestFolder.Text)
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>Search results: a selected result shows its page; the export copies the list; the zoom steps undo each other.</summary>
+    <Fact>
+    Public Sub SearchResultsShowTheirPageExportAndZoom()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      Dim pdf As New GdPicture14.GdPicturePDF
+                      pdf.NewPDF()
+                      For i As Integer = 1 To 3
+                          pdf.NewPage(600, 800)
+                      Next
+                      f.GdViewer1.DisplayFromGdPicturePDF(pdf)
+                      f.lstSearchResults.Items.Add(New ListViewItem(New String() {"123-45-6789", "1", "3", "SSN"}) With {.Tag = 3})
+                      f.lstSearchResults.Items.Add(New ListViewItem(New String() {"4111 1111 1111 1111", "1", "2", "Card"}) With {.Tag = 2})
+                      f.lstSearchResults.Items(0).Selected = True
+                      Assert.Equal(3, f.GdViewer1.CurrentPage)
+                      f.btnPrivacyExport.PerformClick()
+                      Dim report As String = Clipboard.GetText()
+                      Assert.Contains("Suspect SSN Found", report)
+                      Assert.Contains("'4111 1111 1111 1111',1,2", report)
+                      Dim zoom As Single = f.treeGXResults.Zoom
+                      f.btnZoomSearchIn.PerformClick()
+                      Assert.Equal(zoom * 1.25F, f.treeGXResults.Zoom, 3)
+                      f.btnZoomSearchOut.PerformClick()
+                      Assert.Equal(zoom, f.treeGXResults.Zoom, 3)
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>Documents held in Releasing go back to QC.</summary>
+    <Fact>
+    Public Sub ClearReleasesReturnsReleasingDocumentsToQC()
+        Dim id As String = Guid.NewGuid.ToString
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      Assert.True(DBAddPrivacyInfraction("/tmp/in/" & id & ".pdf", "/tmp/out", "qc@example.com", 1, "SSN", id, "Releasing"))
+                      f.TabWorkflowUI.PerformClick()
+                      f.btnWorkflowClearReleases.PerformClick()
+                      Dim rows As DataSet = getDataSet("SELECT Status FROM FileInfractions WHERE UniqueID='" & id & "'", strPrivacyAuditConn, IRSession.AuditDBType)
+                      Assert.Equal("QC", rows.Tables(0).Rows(0)("Status").ToString)
+                  End Using
+              End Sub)
+    End Sub
+End Class

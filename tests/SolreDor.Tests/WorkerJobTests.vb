@@ -1,0 +1,143 @@
+Imports SolreDor
+Imports SolreDor.ModCCP
+Imports SolreDor.ModDB
+Imports SolreDor.ModuleStartUp
+Imports System.Drawing
+Imports System.Drawing.Imaging
+Imports System.Reflection
+
+' The program keeps its settings, profiles and licence state in module globals: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The batch jobs through the program's own code: INI settings (ModuleStartUp), the worker's
+''' conversion, barcode, OCR and audit steps (clsWorkerThread, ModDB on MariaDB) and the licence check.
+''' </summary>
+Public Class WorkerJobTests
+    Private Shared Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "solredor-tests", Guid.NewGuid.ToString("N"))).FullName
+    End Function
+
+    ''' <summary>A white 200 dpi page with a Code 128 barcode, or a line of printed text.</summary>
+    Private Shared Sub MakePage(file As String, barcode As String, text As String)
+        Using page As New Bitmap(1700, 1100, PixelFormat.Format24bppRgb), g As Graphics = Graphics.FromImage(page)
+            page.SetResolution(200, 200)
+            g.Clear(Color.White)
+            If barcode <> "" Then
+                Dim writer As New ZXing.BarcodeWriter With {.Format = ZXing.BarcodeFormat.CODE_128,
+                    .Options = New ZXing.Common.EncodingOptions With {.Width = 700, .Height = 160, .Margin = 20}}
+                g.DrawImage(writer.Write(barcode), 100, 100)
+            End If
+            If text <> "" Then g.DrawString(text, New Font(FontFamily.GenericSansSerif, 40), Brushes.Black, 100, 400)
+            page.Save(file, ImageFormat.Png)
+        End Using
+    End Sub
+
+    ''' <summary>Audits to MariaDB: the "mySQL" choice in the program's default.ini, read by LoadProcessingSettings.</summary>
+    Private Shared Sub UseMariaDBAudit()
+        DefaultiniFile = Path.Combine(NewFolder(), "default.ini")
+        SaveINISetting(DefaultiniFile, "Audits", "DBType", "mySQL")
+        strPrivacyAuditConn = strAuditConn ' as at start-up, before an "access" choice replaced it
+    End Sub
+
+    ''' <summary>Runs one profile (slot 0) over the folder's files on worker thread 1, as a watch cycle does.</summary>
+    Private Shared Sub RunBatch(inFolder As String, mining As MiningDef, barcodes As structBarcode)
+        If mining.Fields Is Nothing Then ReDim mining.Fields(10)
+        MiningPropsArray(0) = mining
+        ProcessPropsArray(0) = barcodes
+        clsWorkerThread.files.Clear()
+        clsWorkerThread.CollectFiles(inFolder, mining.DestinationFolder, mining.DocumentType, 0)
+        Dim worker As New clsWorkerThread(1)
+        worker.ProcessBatch()
+    End Sub
+
+    <Fact>
+    Public Sub ProfileSettingsAreSavedToItsIniAndReadBack()
+        Directory.CreateDirectory(App_Path() & "settings")
+        Dim profile As String = "Ini" & Guid.NewGuid.ToString("N")
+        DocTypeProps = LoadProcessingSettings(profile)
+        ' no file for the profile (nor the shared 1dbarcodes.ini): every missing key keeps its default
+        Assert.Equal(4, DocTypeProps.Confidencethreshold)
+        Assert.Equal(5, DocTypeProps.StampYpos)
+        DocTypeProps.Confidencethreshold = 3
+        DocTypeProps.StampYpos = 33
+        DocTypeProps.BarDelimiter = "-"
+        DocTypeProps.RejectOnNoFirstPageBardcode = True
+        ' Mono cannot pass Nothing through the Declare's ByVal String (Windows passes NULL): the settings
+        ' form fills this text before it saves
+        DocTypeProps.SeparatorSCript = ""
+        Assert.True(SaveBarcodeSettings(profile))
+        Dim loaded As structBarcode = LoadProcessingSettings(profile)
+        Assert.Equal(3, loaded.Confidencethreshold)
+        Assert.Equal("-", loaded.BarDelimiter)
+        Assert.True(loaded.RejectOnNoFirstPageBardcode)
+        ' saved as StampYpos, read as Stampypos: INI names match without regard to case
+        Assert.Equal(33, loaded.StampYpos)
+    End Sub
+
+    <Fact>
+    Public Sub WorkerReleasesABarcodedPageUnderItsBarcodeAndCountsItCompleted()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "INV20417", "")
+        UseMariaDBAudit()
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        Dim before As Integer = dbGetDocStatusCount("Completed")
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True}, bars)
+        Assert.True(File.Exists(Path.Combine(root, "out", "INV20417.pdf")))
+        Assert.Equal(before + 1, dbGetDocStatusCount("Completed"))
+    End Sub
+
+    <Fact>
+    Public Sub WorkerConvertsAnImageToPdfAndThePdfToTif()
+        Dim root As String = NewFolder()
+        Dim png As String = Path.Combine(root, "page.png"), pdf As String = Path.Combine(root, "page.pdf")
+        MakePage(png, "", "Page one")
+        IRSession.RenderDPI = 200 ' as LoadAppSettings sets it
+        Dim worker As New clsWorkerThread(1)
+        Dim pages As Integer
+        Assert.True(worker.ConvertImage2PDF(png, pdf, pages))
+        Assert.Equal(1, pages)
+        Dim item As New clsWorkerThread.BatchItems With {.sourcefile = pdf, .ImageFile = Path.Combine(root, "page.tif")}
+        Dim docType As String = "", err As String = ""
+        Assert.Equal(1, worker.ConvertPDF2TIF(New GdPicture14.GdPicturePDF, item, False, Nothing, Nothing, docType, err))
+        Using tif As Image = Image.FromFile(item.ImageFile)
+            Assert.Equal(1, tif.GetFrameCount(FrameDimension.Page))
+        End Using
+        ' what cannot be read is not converted
+        item.sourcefile = Path.Combine(root, "missing.pdf")
+        Assert.Equal(0, worker.ConvertPDF2TIF(New GdPicture14.GdPicturePDF, item, False, Nothing, Nothing, docType, err))
+        Assert.False(worker.ConvertImage2PDF(Path.Combine(root, "missing.png"), Path.Combine(root, "none.pdf"), pages))
+    End Sub
+
+    <Fact>
+    Public Sub WorkerReadsTheTextOfAZoneAndNamesTheReleasedFileAfterIt()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
+        OCRSettings.OCRMode = "tesseract"
+        UseMariaDBAudit()
+        Dim mining As New MiningDef With {.DocumentType = "Letters", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%field1", .FolderString = "", .WorkflowName = "", .TextMining = True}
+        ReDim mining.Fields(10)
+        mining.Fields(1).Name = "Word"
+        mining.Fields(1).zoneLocation = "OCR:80:395:230:80"
+        RunBatch(inFolder, mining, LoadProcessingSettings("none"))
+        Assert.Equal({"ZEBRA.pdf"}, Directory.GetFiles(mining.DestinationFolder).Select(Function(f) Path.GetFileName(f)).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub LicenceCheckRefusesAndLeavesTheSessionUnauthorized()
+        ' a stored key goes to the licence server, which refuses it
+        File.WriteAllLines(App_Path() & "licensefile.lic", {"ABCD-EFGH-IJKL-MNOP", ""})
+        IRSession.Authorized = True
+        Dim main As New frmMain
+        Dim check As MethodInfo = GetType(frmMain).GetMethod("CheckQLMLicense", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {GetType(String)}, Nothing)
+        Assert.False(CBool(check.Invoke(main, {Environment.MachineName})))
+        Assert.False(IRSession.Authorized)
+        Assert.False(CurrentUser.Authorized)
+    End Sub
+End Class
