@@ -145,6 +145,7 @@ Partial Public Class frmMain
             If IRSession.CloudStorage Then
                 dbFillLVwithCloudStorage(lvCloudStorage, indexConnString)
             End If
+            WriteLog("frmMainLoad: start-up complete", 1)
 
         Catch ex As Exception
             ' Any exception stops the rest of startup at that step and shows a 3-second toast.
