@@ -913,8 +913,8 @@ Module ModDB
         Return ExecSql(IndexConn, IndexType, "UPDATE SearchFilters SET SQLString=@p0 WHERE FilterName=@p1 AND DBName=@p2", SQLString, FilterName, FilterDBName(DBName)) > 0
     End Function
 
-    Public Function DBDeleteSearchFilter(ByVal FilterName As String) As Boolean
-        Return ExecSql(IndexConn, IndexType, "DELETE FROM SearchFilters WHERE FilterName=@p0", FilterName) > 0
+    Public Function DBDeleteSearchFilter(ByVal FilterID As String) As Boolean
+        Return ExecSql(IndexConn, IndexType, "DELETE FROM SearchFilters WHERE ID=@p0", CInt(FilterID)) > 0
     End Function
 #End Region
 

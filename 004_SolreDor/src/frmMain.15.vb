@@ -502,12 +502,11 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            MiningProps.DocumentType = "Composer"
 
 
-            ' A caption without "save" (any case) takes the create path. Otherwise the existing
-            ' profile is updated.
-            If btnSaveDocType.Text.ToLower.Contains("save") = False Then
+            ' The caption btnCreateNew sets ("Save DocType") takes the create path; a loaded
+            ' profile ("Update DocType") is updated.
+            If btnDocTypeSaveProfile.Text.ToLower.Contains("save") Then
                 If DBCreateProfileSettings(MiningProps.DocumentType, btnBrowseForSample.Tag, MiningProps) = True Then
 
                     'Add to DocType list

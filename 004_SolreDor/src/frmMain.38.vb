@@ -74,7 +74,7 @@ Partial Public Class frmMain
             If cmbSearchFilters2.SelectedIndex >= 0 Then
                 item = cmbSearchFilters2.SelectedItem
                 strSearchCriteria = CType(item.Tag, String)
-                ' The filter is deleted by the name kept in WatermarkText, not by the displayed
+                ' The filter is deleted by the record ID kept in WatermarkText, not by the displayed
                 ' text.
                 strFilterName = item.WatermarkText
                 If MsgBox("Are you sure you want to remove the filter ", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then

@@ -179,7 +179,9 @@ namespace DevComponents.DotNetBar
         public string WatermarkText { get; set; } = "";
         protected override Control CreateHostControl() => _combo;
         protected override void ApplyToControl(Control c) { }
-        public override string Text { get => _combo.Text; set => _combo.Text = value; }
+        // An entry of a ComboBoxEx keeps its own text; a ribbon combo without one shows its selection.
+        public override string Text { get => base.Text != "" ? base.Text : _combo.Text; set => base.Text = value; }
+        public override string ToString() => Text;
     }
 
     /// <summary>A group of items shown as a nested flow panel.</summary>

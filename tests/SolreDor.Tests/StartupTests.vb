@@ -30,6 +30,10 @@ Friend Module FormRun
                                     err = ex
                                 End Try
                                 answer.Dispose()
+                                ' the forms of this test go with their timers (a watch screen's timers would run on in later tests)
+                                For Each f As Form In Application.OpenForms.Cast(Of Form).Except(Before).ToList
+                                    f.Dispose()
+                                Next
                             End Sub)
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True
