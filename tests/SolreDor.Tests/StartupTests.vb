@@ -18,7 +18,7 @@ Friend Module FormRun
         Dim err As Exception = Nothing
         Shown.Clear()
         Dim session = IRSession, mining = MiningProps, barcodes = DocTypeProps, ocr = OCRSettings, pdf = PDFSettings
-        Dim auditConn As String = strPrivacyAuditConn, settingsDB As String = SettingDatabaseFile, service As Boolean = RunningAsService
+        Dim auditConn As String = strPrivacyAuditConn, auditMain As String = strAuditConn, settingsDB As String = SettingDatabaseFile, service As Boolean = RunningAsService
         Before = Application.OpenForms.Cast(Of Form).ToList
         Dim t As New Thread(Sub()
                                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}
@@ -41,7 +41,7 @@ Friend Module FormRun
         Assert.True(t.Join(120000), "the form test did not finish; shown: " & String.Join(" / ", Shown))
         ' the window loads the settings into the program's globals: the next tests start from the state before
         IRSession = session : MiningProps = mining : DocTypeProps = barcodes : OCRSettings = ocr : PDFSettings = pdf
-        strPrivacyAuditConn = auditConn : SettingDatabaseFile = settingsDB : RunningAsService = service
+        strPrivacyAuditConn = auditConn : strAuditConn = auditMain : SettingDatabaseFile = settingsDB : RunningAsService = service
         If err IsNot Nothing Then Throw New Exception("on the STA thread: " & err.Message & "; shown: " & String.Join(" / ", Shown), err)
     End Sub
 
