@@ -171,62 +171,6 @@ namespace CloudStorage
         }
     }
 
-    internal sealed class HeaderField : CloneableBase
-    {
-        private string name;
-        private string value;
-        private bool enabled;
-
-        public HeaderField() : this("", "", true)
-        {
-        }
-
-        public HeaderField(string fieldName, string fieldValue) : this(fieldName, fieldValue, true)
-        {
-        }
-
-        public HeaderField(string fieldName, string fieldValue, bool isEnabled)
-        {
-            name = fieldName;
-            this.value = fieldValue;
-            enabled = isEnabled;
-        }
-
-        public string GetName()
-        {
-            return name;
-        }
-
-        public string GetValue()
-        {
-            return this.value;
-        }
-
-        public bool IsEnabled()
-        {
-            return enabled;
-        }
-
-        public void SetName(string newName)
-        {
-            name = newName;
-        }
-
-        public void SetValue(string newValue)
-        {
-            this.value = newValue;
-        }
-
-        /// <summary>
-        /// MemberwiseClone copies the three fields. Since strings are immutable, the clone can be
-        /// changed without affecting the original.
-        /// </summary>
-        public override object Clone()
-        {
-            return base.MemberwiseClone();
-        }
-    }
-
     internal sealed class RequestLine : System.ICloneable
     {
         private TextBuffer method = new TextBuffer();
