@@ -39,7 +39,8 @@ Public Class frmLoadCloudFiles
         If lvCloudConnections.SelectedItems.Count = 0 Then Exit Sub
         Dim item As ListViewItem = lvCloudConnections.SelectedItems(0)
         If item.SubItems.Count < 4 Then Exit Sub
-        ' The location is the first stored field of the connection that names a reachable folder.
+        ' S3, FTP and SharePoint are reached through their stored fields; another type's location is
+        ' the first stored field of the connection that names a reachable folder.
         Dim location As String = item.SubItems(3).Text
         Dim cloudType As String = "", f1 As String = "", f2 As String = "", f3 As String = "", f4 As String = ""
         If dbGetCloudStorageData(item.Tag, cloudType, f1, f2, f3, f4) Then
@@ -47,7 +48,7 @@ Public Class frmLoadCloudFiles
                 If f <> "" AndAlso Directory.Exists(f) Then location = f : Exit For
             Next
         End If
-        _folders = New clsCloudFolders(item.SubItems(2).Text, location)
+        _folders = New clsCloudFolders(item.SubItems(2).Text, location, f1, f2, f3, f4)
         If Not _folders.IsReachable Then
             lblStatus.Text = "The location of " & item.SubItems(1).Text & " cannot be reached from this computer."
             Exit Sub

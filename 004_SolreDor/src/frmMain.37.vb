@@ -278,7 +278,7 @@ Partial Public Class frmMain
                 Exit Sub
             End If
             strDocumentID = ""
-            Dim deserializedStatus As Object = CObj(JsonConvert.DeserializeObject(Of ExpandoObject)(strJsonResponse))("document_status")
+            Dim deserializedStatus As Object = jsonresponse("document_status")
             For Each x In documents("document")
                 Dim strPages As String = ""
                 Dim strClassification As String = ""

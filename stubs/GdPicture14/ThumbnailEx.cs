@@ -41,6 +41,7 @@ namespace GdPicture14
         {
             if (pdf?.doc == null) return GdPictureStatus.GenericError;
             ClearAllItems();
+            if (pdf.GetPageCount() == 0) return GdPictureStatus.OK;
             foreach (var b in Tools.RenderPdf(pdf.File_(), 0, 36)) using (b) items.Add(new Item { Image = Thumb(b, size), Text = (items.Count + 1).ToString() });
             Relayout(); return GdPictureStatus.OK;
         }

@@ -1,9 +1,11 @@
 // Stand-in for Kellerman Software's KellermanSoftware.NetFtpLibrary.FTP and KellermanSoftware.NetSFtpLibrary.SFTP.
 // FTP is a real client over .NET's FtpWebRequest: Connect logs in and reads the working folder, DirectoryExists
-// lists the folder, against the host and port that the settings give. SFTP is a plain stand-in: Connect only
+// lists the folder, GetFileNames/DownloadFile/UploadFile list, fetch and store files, against the host and port
+// that the settings give. SFTP is a plain stand-in: Connect only
 // checks that an SSH server answers on the host and port (and fails when none does); it opens no SFTP session,
 // so it can confirm no folder. The licence user and key given to the constructors are only stored.
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
@@ -64,9 +66,37 @@ namespace KellermanSoftware.NetFtpLibrary
             }
         }
 
+        /// <summary>The names in the folder ("" the working folder).</summary>
+        public List<string> GetFileNames(string folder)
+        {
+            if (!connected) throw new InvalidOperationException("Not connected.");
+            var names = new List<string>();
+            string dir = (folder ?? "").Replace('\\', '/').Trim('/');
+            using (var response = Send(dir == "" ? "" : dir + "/", WebRequestMethods.Ftp.ListDirectory))
+            using (var reader = new StreamReader(response.GetResponseStream()))
+                for (string line = reader.ReadLine(); line != null; line = reader.ReadLine())
+                    if (line.Trim() != "") names.Add(line.Trim().Substring(line.Trim().LastIndexOf('/') + 1));
+            return names;
+        }
+
+        public void DownloadFile(string remoteFile, string localFile)
+        {
+            if (!connected) throw new InvalidOperationException("Not connected.");
+            if (File.Exists(localFile) && !OverwriteFiles) throw new IOException(localFile + " exists.");
+            using (var response = Send(remoteFile.Replace('\\', '/'), WebRequestMethods.Ftp.DownloadFile))
+            using (var stream = response.GetResponseStream())
+            using (var file = File.Create(localFile)) stream.CopyTo(file);
+        }
+
+        public void UploadFile(string localFile, string remoteFile)
+        {
+            if (!connected) throw new InvalidOperationException("Not connected.");
+            Send(remoteFile.Replace('\\', '/'), WebRequestMethods.Ftp.UploadFile, File.ReadAllBytes(localFile)).Dispose();
+        }
+
         public void Disconnect() => connected = false;
 
-        FtpWebResponse Send(string path, string method)
+        FtpWebResponse Send(string path, string method, byte[] content = null)
         {
             string host = HostAddress.Contains("://") ? new Uri(HostAddress).Host : HostAddress.Trim('/');
             var request = (FtpWebRequest)WebRequest.Create(new UriBuilder("ftp", host, Port, path).Uri);
@@ -76,6 +106,7 @@ namespace KellermanSoftware.NetFtpLibrary
             request.KeepAlive = false;
             request.UsePassive = true;
             if (Proxy.Type == ProxyType.None) request.Proxy = null;
+            if (content != null) using (var stream = request.GetRequestStream()) stream.Write(content, 0, content.Length);
             return (FtpWebResponse)request.GetResponse();
         }
     }

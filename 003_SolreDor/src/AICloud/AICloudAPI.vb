@@ -58,12 +58,12 @@ Namespace AICloud
         ''' </summary>
         Public Shared Function SaveFileOnServer(fileName As String) As Boolean
             Try
-                Dim client As RestClient = New RestClient("http://www.filestore-host.example/Savefile")
+                Dim client As RestClient = New RestClient(If(Configuration.ConfigurationSettings.AppSettings.Item("AICloudSaveFileUrl"), "http://www.filestore-host.example/Savefile"))
                 ' A timeout of -1 removes the time limit, so a large upload is not cut off by the
                 ' default timeout.
                 client.Timeout = -1
                 Dim request As RestRequest = New RestRequest(Method.POST)
-                request.AddFile("file", fileName)
+                request.AddFile("file", File.ReadAllBytes(fileName), Path.GetFileName(fileName))
                 ' Forces a multipart/form-data body even though only one file part is added.
                 request.AlwaysMultipartFormData = True
                 Dim response As IRestResponse = client.Execute(request)

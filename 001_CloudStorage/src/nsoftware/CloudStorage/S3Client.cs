@@ -27,20 +27,34 @@ namespace nsoftware.CloudStorage {
     // Lists the account's buckets (GET on the service) and hands each name to onBucket.
     internal void ListBuckets(Action<string> onBucket) {
       var doc = new XmlDocument();
-      doc.LoadXml(Send("GET", "/"));
+      doc.LoadXml(SendText("GET", "/"));
       foreach (XmlElement b in doc.GetElementsByTagName("Bucket")) onBucket(b["Name"]?.InnerText);
     }
 
-    // Puts an empty object under the name (a "folder/" name makes the folder marker).
-    internal void CreateObject(string name) {
-      Send("PUT", "/" + Bucket + "/" + string.Join("/", Array.ConvertAll(name.Split('/'), Uri.EscapeDataString)));
+    // Lists the bucket's objects (GET on the bucket) and hands each key to onObject.
+    internal void ListObjects(Action<string> onObject) {
+      var doc = new XmlDocument();
+      doc.LoadXml(SendText("GET", "/" + Bucket));
+      foreach (XmlElement c in doc.GetElementsByTagName("Contents")) onObject(c["Key"]?.InnerText);
     }
 
-    string Send(string method, string path) {
+    // The object's content.
+    internal byte[] GetObject(string name) { return Send("GET", ObjectPath(name)); }
+
+    // Puts an object under the name, with the given content or empty (a "folder/" name makes the folder marker).
+    internal void CreateObject(string name, byte[] content = null) {
+      Send("PUT", ObjectPath(name), content ?? new byte[0]);
+    }
+
+    string ObjectPath(string name) { return "/" + Bucket + "/" + string.Join("/", Array.ConvertAll(name.Split('/'), Uri.EscapeDataString)); }
+
+    string SendText(string method, string path) { return Encoding.UTF8.GetString(Send(method, path)); }
+
+    byte[] Send(string method, string path, byte[] body = null) {
       var uri = new Uri(URL.TrimEnd('/') + path);
       string now = DateTime.UtcNow.ToString("yyyyMMdd'T'HHmmss'Z'", CultureInfo.InvariantCulture);
       string scope = now.Substring(0, 8) + "/" + Region + "/s3/aws4_request";
-      string payload = Hex(Sha256(""));
+      string payload = Hex(Sha256(body ?? new byte[0]));
       const string signed = "host;x-amz-content-sha256;x-amz-date";
       string canonical = method + "\n" + uri.AbsolutePath + "\n\nhost:" + uri.Authority + "\nx-amz-content-sha256:" + payload
         + "\nx-amz-date:" + now + "\n\n" + signed + "\n" + payload;
@@ -52,9 +66,12 @@ namespace nsoftware.CloudStorage {
       req.Headers["x-amz-date"] = now;
       req.Headers["x-amz-content-sha256"] = payload;
       req.Headers["Authorization"] = "AWS4-HMAC-SHA256 Credential=" + AccessKey + "/" + scope + ", SignedHeaders=" + signed + ", Signature=" + signature;
-      if (method == "PUT") req.ContentLength = 0;
       try {
-        using (var resp = req.GetResponse()) using (var r = new StreamReader(resp.GetResponseStream())) return r.ReadToEnd();
+        if (body != null) {
+          req.ContentLength = body.Length;
+          using (var s = req.GetRequestStream()) s.Write(body, 0, body.Length);
+        }
+        using (var resp = req.GetResponse()) using (var r = resp.GetResponseStream()) using (var m = new MemoryStream()) { r.CopyTo(m); return m.ToArray(); }
       } catch (WebException ex) {
         string msg = ex.Message;
         if (ex.Response != null) using (var r = new StreamReader(ex.Response.GetResponseStream())) {
@@ -68,7 +85,8 @@ namespace nsoftware.CloudStorage {
       }
     }
 
-    static byte[] Sha256(string s) { using (var h = SHA256.Create()) return h.ComputeHash(Encoding.UTF8.GetBytes(s)); }
+    static byte[] Sha256(string s) { return Sha256(Encoding.UTF8.GetBytes(s)); }
+    static byte[] Sha256(byte[] b) { using (var h = SHA256.Create()) return h.ComputeHash(b); }
     static byte[] Hmac(byte[] key, string s) { using (var h = new HMACSHA256(key)) return h.ComputeHash(Encoding.UTF8.GetBytes(s)); }
     static string Hex(byte[] b) { return BitConverter.ToString(b).Replace("-", "").ToLowerInvariant(); }
   }
