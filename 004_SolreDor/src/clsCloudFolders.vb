@@ -13,6 +13,7 @@ Public Class clsCloudFolders
     Private ReadOnly _fields As String()
     Private _s3 As nsoftware.CloudStorage.Amazons3
     Private _ftp As KellermanSoftware.NetFtpLibrary.FTP
+    Private _ftpFolder As String
     Private _sp As Microsoft.SharePoint.Client.ClientContext
     Private _names As List(Of String)
 
@@ -53,15 +54,18 @@ Public Class clsCloudFolders
                 AddHandler _s3.OnObjectList, Sub(s, e) If Not e.ObjectName.EndsWith("/") Then names.Add(e.ObjectName)
                 _s3.ListObjects()
             Case "ftp"
-                ' field 1 the address, 2 the user, 3 the password
+                ' field 1 the address (host[:port][/folder]), 2 the user, 3 the password
+                Dim address As New Uri(If(_fields(0).Contains("://"), _fields(0), "ftp://" & _fields(0)))
                 _ftp = New KellermanSoftware.NetFtpLibrary.FTP("YOUR_FTP_LICENSE_USER", "YOUR_FTP_LICENSE_KEY")
-                _ftp.HostAddress = _fields(0)
+                _ftp.HostAddress = address.Host
+                _ftp.Port = address.Port
+                _ftpFolder = address.AbsolutePath.Trim("/"c)
                 _ftp.UserName = _fields(1)
                 _ftp.Password = _fields(2)
                 _ftp.OverwriteFiles = True
                 _ftp.Proxy.Type = KellermanSoftware.NetFtpLibrary.ProxyType.None
                 _ftp.Connect()
-                names.AddRange(_ftp.GetFileNames(""))
+                names.AddRange(_ftp.GetFileNames(_ftpFolder))
             Case "sharepoint"
                 ' field 1 the site, 2 the user, 3 the password, 4 the library's title
                 Dim securePassword As New SecureString()
@@ -98,7 +102,7 @@ Public Class clsCloudFolders
                     _s3.LocalFile = target
                     _s3.GetObject(inName)
                 Case "ftp"
-                    _ftp.DownloadFile(inName, target)
+                    _ftp.DownloadFile(_ftpFolder & "/" & inName, target)
                 Case "sharepoint"
                     Using info = Microsoft.SharePoint.Client.File.OpenBinaryDirect(_sp, SharePointUrl(inName)), fs As FileStream = File.Create(target)
                         info.Stream.CopyTo(fs)
@@ -120,7 +124,7 @@ Public Class clsCloudFolders
                     _s3.LocalFile = inFile
                     _s3.CreateObject(inName)
                 Case "ftp"
-                    _ftp.UploadFile(inFile, inName)
+                    _ftp.UploadFile(inFile, _ftpFolder & "/" & inName)
                 Case "sharepoint"
                     Using fs As FileStream = File.OpenRead(inFile)
                         Microsoft.SharePoint.Client.File.SaveBinaryDirect(_sp, SharePointUrl(inName), fs, True)
