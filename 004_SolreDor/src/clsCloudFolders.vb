@@ -96,7 +96,8 @@ Public Class clsCloudFolders
 
     Public Function Download(ByVal inName As String, ByVal inToFolder As String) As Boolean
         Try
-            Dim target As String = Path.Combine(inToFolder, inName)
+            ' an S3 key may name folders ("Batch7/scan.pdf"): the file goes into the folder as its last part
+            Dim target As String = Path.Combine(inToFolder, Path.GetFileName(inName))
             Select Case _type
                 Case "amazons3"
                     _s3.LocalFile = target

@@ -110,6 +110,7 @@ Public Class CloudImportTests
                                                               d.btnOK.PerformClick()
                                                           End Sub, Sub(ex) err = ex)
                           f.btnSaveToCloud.PerformClick()
+                          CurrentDoc.FileName = ""
                       End Using
                   End Sub)
             If err IsNot Nothing Then Throw err
