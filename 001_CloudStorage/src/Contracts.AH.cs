@@ -18,10 +18,10 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Normalizes a request method name.</summary>
-		public static string M(string method) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public static string M(string method) { return method == null ? "" : method.Trim().ToUpperInvariant(); }
 
 		/// <summary>True when the request has a body (post data or upload file).</summary>
-		public bool n() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public bool n() { return j.Length > 0 || k.Length > 0; }
 		public void a(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		public void r(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		/// <summary>Sets the target of the request.</summary>
@@ -200,61 +200,132 @@ namespace CloudStorage {
 		public static string q(string line) { return GetName(line); }
 		public static string I(string line) { return GetValue(line); }
 		/// <summary>Finds a header by name in a list of headers.</summary>
-		public static MetadataEntry p(ObjectList2 headers, string name) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public static MetadataEntry p(ObjectList2 headers, string name) {
+			if (headers == null) return null;
+			for (int i = 0; i < headers.Count; i++) {
+				MetadataEntry header = headers[i] as MetadataEntry;
+				if (header != null && string.Equals(header.GetName(), name, StringComparison.OrdinalIgnoreCase)) return header;
+			}
+			return null;
+		}
 		/// <summary>Adds the header lines of a block of text to a list.</summary>
-		public static void Parse(ObjectList2 headers, string text) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public static void Parse(ObjectList2 headers, string text) {
+			HeaderParser2 lines = new HeaderParser2(text, "\r\n", false);
+			lines.M(true);
+			MetadataEntry header = null;
+			while (lines.o()) {
+				string line = lines.e();
+				int colon = line.IndexOf(':');
+				// A line that starts with white space, or has no colon, continues the previous
+				// header's value; such lines before the first header are dropped.
+				if (colon > 0 && line[0] != ' ' && line[0] != '\t') {
+					header = new MetadataEntry(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim());
+					headers.Add(header);
+				} else if (header != null) {
+					header.H(" " + line.Trim());
+				}
+			}
+		}
 		public static void v(ObjectList2 headers, string text) { Parse(headers, text); }
+
+		private readonly HeaderParser2 lines = new HeaderParser2();
 
 		public HeaderParser() {
 		}
 
-		public void Init(object source, string delimiter) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public void Init(object source, string delimiter) { lines.C(source == null ? "" : source.ToString(), delimiter); }
 		public void C(object source, string delimiter) { Init(source, delimiter); }
 		public void C(bool skipEmpty) { SetSkipEmpty(skipEmpty); }
-		public void SetSkipEmpty(bool skipEmpty) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool MoveNext() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public void SetSkipEmpty(bool skipEmpty) { lines.M(skipEmpty); }
+		public bool MoveNext() { return lines.o(); }
 		public bool q() { return MoveNext(); }
-		public string GetCurrent() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public string GetCurrent() { return lines.e(); }
 		public string p() { return GetCurrent(); }
 	}
 
-	/// <summary>One part of a multipart upload (Glacier, B2 sync).</summary>
+	/// <summary>One part of a Glacier multipart upload, as ListParts reports it. (CloudFileClient's B2 part
+	/// record reads other members under the same letters, W() as a long: it gets its own type in part S.)</summary>
 	internal sealed class PartInfo {
+		private string description = "";
+		private string creationDate = "";
+		private string uploadId = "";
+		private string vaultArn = "";
+		private string treeHash = "";
+		private long size;
+		private long start;
+
 		public PartInfo() { }
-		public string b() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void b(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void C(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void g(long value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void H(int value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int I() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public long l() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void l(long value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string p() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void p(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void S(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string T() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string U() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string v() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void v(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public long W() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void W(long value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string x() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void x(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public long Y() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Archive description.</summary>
+		public void C(object value) { description = value == null ? "" : value.ToString(); }
+		public string l() { return description; }
+		/// <summary>Creation date of the upload.</summary>
+		public void p(object value) { creationDate = value == null ? "" : value.ToString(); }
+		public string v() { return creationDate; }
+		/// <summary>Multipart upload id.</summary>
+		public void U(object value) { uploadId = value == null ? "" : value.ToString(); }
+		public string I() { return uploadId; }
+		/// <summary>Size of the part in bytes.</summary>
+		public void l(long value) { size = value; }
+		public long Y() { return size; }
+		/// <summary>First byte of the part in the archive.</summary>
+		public void W(long value) { start = value; }
+		public long p() { return start; }
+		/// <summary>SHA-256 tree hash of the part, in hex.</summary>
+		public void b(object value) { treeHash = value == null ? "" : value.ToString(); }
+		public string T() { return treeHash; }
+		/// <summary>ARN of the vault.</summary>
+		public void x(object value) { vaultArn = value == null ? "" : value.ToString(); }
+		public string W() { return vaultArn; }
 	}
 
 	/// <summary>Cipher and hash helpers of the transfer encryption (TransferBase).</summary>
 	internal static class Aj {
 		public static void f(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
 		public static void R(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
-		public static void H(SymmetricAlgorithm algorithm, string key) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Sets the key from raw chars (one byte each).</summary>
+		public static void H(SymmetricAlgorithm algorithm, string key) { algorithm.Key = TextFormat.RawBytes(key); }
 		public static int H(SymmetricAlgorithm algorithm) { return algorithm.BlockSize; }
-		public static void M(SymmetricAlgorithm algorithm, string iv) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public static HashAlgorithm p(string name, int size) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public static SymmetricAlgorithm T(string name) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public static byte[] T(string text, object encoding) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Sets the IV from raw chars (one byte each).</summary>
+		public static void M(SymmetricAlgorithm algorithm, string iv) { algorithm.IV = TextFormat.RawBytes(iv); }
+		/// <summary>A hash algorithm by name; kind 1 the managed one, 2 the FIPS (CNG) one, 3 the platform's (CSP).</summary>
+		public static HashAlgorithm p(string name, int kind) {
+			switch ((name ?? "").Replace("-", "").ToLowerInvariant()) {
+				case "md5": return kind == 2 ? (HashAlgorithm)new MD5Cng() : new MD5CryptoServiceProvider();
+				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : (HashAlgorithm)new SHA1Managed();
+				case "sha256": return kind == 2 ? new SHA256Cng() : kind == 3 ? new SHA256CryptoServiceProvider() : (HashAlgorithm)new SHA256Managed();
+				case "sha384": return kind == 2 ? new SHA384Cng() : kind == 3 ? new SHA384CryptoServiceProvider() : (HashAlgorithm)new SHA384Managed();
+				case "sha512": return kind == 2 ? new SHA512Cng() : kind == 3 ? new SHA512CryptoServiceProvider() : (HashAlgorithm)new SHA512Managed();
+				default: throw new CryptographicException("Unsupported hash algorithm: " + name);
+			}
+		}
+		/// <summary>A cipher by name; the ciphers that .NET does not carry are refused.</summary>
+		public static SymmetricAlgorithm T(string name) {
+			switch ((name ?? "").ToLowerInvariant()) {
+				case "aes": return Aes.Create();
+				case "des": return DES.Create();
+				case "rc2": return RC2.Create();
+				case "3des": return TripleDES.Create();
+				case "rijndael": return Rijndael.Create();
+				default: throw new CryptographicException("Unsupported encryption algorithm: " + name);
+			}
+		}
+		/// <summary>The digest of data (a string of raw chars or a byte array).</summary>
+		public static byte[] T(string algorithm, object data) {
+			byte[] bytes = data as byte[] ?? TextFormat.RawBytes(data == null ? "" : data.ToString());
+			using (HashAlgorithm hash = p(algorithm, 1)) return hash.ComputeHash(bytes);
+		}
 		public static int v(SymmetricAlgorithm algorithm) { return algorithm.KeySize; }
-		public static byte[] Y(int iterations, string password, object salt, byte[] data, int length) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>PBKDF2 with the named HMAC: length bytes from the password (raw chars or bytes) and salt.</summary>
+		public static byte[] Y(int iterations, string prf, object password, byte[] salt, int length) {
+			byte[] secret = password as byte[] ?? TextFormat.RawBytes(password == null ? "" : password.ToString());
+			HashAlgorithmName hashName;
+			switch ((prf ?? "").ToUpperInvariant()) {
+				case "HMACSHA1": hashName = HashAlgorithmName.SHA1; break;
+				case "HMACSHA384": hashName = HashAlgorithmName.SHA384; break;
+				case "HMACSHA512": hashName = HashAlgorithmName.SHA512; break;
+				default: hashName = HashAlgorithmName.SHA256; break;
+			}
+			using (Rfc2898DeriveBytes kdf = new Rfc2898DeriveBytes(secret, salt, iterations, hashName)) return kdf.GetBytes(length);
+		}
 	}
 }
