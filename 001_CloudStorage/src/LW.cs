@@ -343,7 +343,7 @@ namespace CloudStorage
 		}
 	}
 
-	internal sealed class HttpHeader : CloneableBase2
+	internal sealed class HttpHeader : CloneableBase
 	{
 		private string name;
 		private string value;
