@@ -214,13 +214,13 @@ internal partial class HttpRequestSender : FormUploader
         int index;
         long uploadSize;
         public bool hasBody;
-        HeaderList2 requestBody;
-        HeaderList2 responseStream;
+        ObjectList2 requestBody;
+        ObjectList2 responseStream;
         IOException ioError;
         Exception failure;
         public HttpRequestSender owner;
         TaskAwaiter nonGenericAwaiter;
-        TaskAwaiter<HeaderList2> responseAwaiter;
+        TaskAwaiter<ObjectList2> responseAwaiter;
 
         void IAsyncStateMachine.MoveNext()
         {
@@ -464,17 +464,17 @@ internal partial class HttpRequestSender : FormUploader
         long StreamHandle;
         long UploadSize;
         public string Url;
-        HeaderList2 Headers;
+        ObjectList2 Headers;
         string HeaderText;
         public bool HasBody;
-        HeaderList2 PendingHeaders;
+        ObjectList2 PendingHeaders;
         byte[] ExtraBytes;
         int HeaderIndex;
         IOException IoError;
         Exception Fault;
         public HttpRequestSender Owner;
         TaskAwaiter VoidAwaiter;
-        TaskAwaiter<HeaderList2> HeadersAwaiter;
+        TaskAwaiter<ObjectList2> HeadersAwaiter;
         TaskAwaiter<byte[]> BytesAwaiter;
     }
 }
