@@ -45,6 +45,7 @@ Partial Public Class frmMain
                 CurrentUser.EmailAddress = strEmail
             End If
             SettingDatabaseFile = App_Path() & "EldaDorComposer.mdb"
+            indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & SettingDatabaseFile & "; User Id=; Password="
             LoadAppSettings(DefaultiniFile)
             LoadProfileSettings()
             LoadProfileDBSettings("Composer", MiningProps)

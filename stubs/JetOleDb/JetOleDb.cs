@@ -4,7 +4,7 @@
 // "Provider=Microsoft.Jet.OLEDB...; Data Source=x.mdb" opens x.mdb as an SQLite file (Mono.Data.Sqlite
 // over Debian's libsqlite3); a missing or empty file gets the schema of db/access.sql in the program
 // folder. The Access SQL that the program writes is turned into SQLite SQL: #dates#, TOP n, DELETE *,
-// Now(), Date(), ? markers.
+// Now(), Date(), Yes/No, ? markers.
 using System;
 using System.Data;
 using System.Data.Common;
@@ -25,13 +25,13 @@ namespace JetOleDb
         public override DbDataAdapter CreateDataAdapter() => new JetDataAdapter();
     }
 
-    public sealed class JetDataAdapter : DbDataAdapter
+    public class JetDataAdapter : DbDataAdapter
     {
         public JetDataAdapter() { }
         public JetDataAdapter(DbCommand select) { SelectCommand = select; }
     }
 
-    public sealed class JetConnection : DbConnection
+    public class JetConnection : DbConnection
     {
         SqliteConnection _db;
         string _cs = "", _file = "";
@@ -76,7 +76,7 @@ namespace JetOleDb
         protected override void Dispose(bool disposing) { if (disposing) _db?.Dispose(); base.Dispose(disposing); }
     }
 
-    public sealed class JetCommand : DbCommand
+    public class JetCommand : DbCommand
     {
         readonly SqliteCommand _c = new SqliteCommand();
         JetConnection _conn;
@@ -106,6 +106,7 @@ namespace JetOleDb
         static readonly Regex DelStar = new Regex(@"^\s*DELETE\s+\*\s+FROM\b", RegexOptions.IgnoreCase);
         static readonly Regex NowFn = new Regex(@"\bNow\(\)", RegexOptions.IgnoreCase);
         static readonly Regex DateFn = new Regex(@"\bDate\(\)", RegexOptions.IgnoreCase);
+        static readonly Regex YesNo = new Regex(@"'(?:[^']|'')*'|\[[^\]]*\]|\b(Yes|No)\b", RegexOptions.IgnoreCase);
 
         // Access SQL to SQLite SQL. Text inside '...' is kept; #date# becomes 'yyyy-MM-dd HH:mm:ss';
         // ? markers become @p0, @p1 ... and the parameters are named in their order.
@@ -142,6 +143,7 @@ namespace JetOleDb
             sql = DelStar.Replace(sb.ToString(), "DELETE FROM");
             sql = NowFn.Replace(sql, "datetime('now','localtime')");
             sql = DateFn.Replace(sql, "date('now','localtime')");
+            sql = YesNo.Replace(sql, x => !x.Groups[1].Success ? x.Value : x.Value.ToLower() == "yes" ? "1" : "0");
             var m = Top.Match(sql);
             if (m.Success)
                 sql = "SELECT " + m.Groups[1].Value + sql.Substring(m.Length).TrimEnd().TrimEnd(';') + " LIMIT " + m.Groups[2].Value;

@@ -12,13 +12,15 @@ Imports SolreDor.ModuleStartUp
 ''' </summary>
 Friend Module FormRun
     Friend Shown As New List(Of String)
+    ''' <summary>Message boxes whose text holds one of these are answered Yes (the others are closed).</summary>
+    Friend AnswerYes As New List(Of String)
     Private Before As List(Of Form)
 
     Friend Sub OnSta(body As Action)
         Dim err As Exception = Nothing
-        Shown.Clear()
+        Shown.Clear() : AnswerYes.Clear()
         Dim session = IRSession, mining = MiningProps, barcodes = DocTypeProps, ocr = OCRSettings, pdf = PDFSettings
-        Dim auditConn As String = strPrivacyAuditConn, auditMain As String = strAuditConn, settingsDB As String = SettingDatabaseFile, service As Boolean = RunningAsService
+        Dim auditConn As String = strPrivacyAuditConn, auditMain As String = strAuditConn, settingsDB As String = SettingDatabaseFile, settingsConn As String = indexConnString, service As Boolean = RunningAsService
         Before = Application.OpenForms.Cast(Of Form).ToList
         Dim t As New Thread(Sub()
                                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}
@@ -41,7 +43,7 @@ Friend Module FormRun
         Assert.True(t.Join(120000), "the form test did not finish; shown: " & String.Join(" / ", Shown))
         ' the window loads the settings into the program's globals: the next tests start from the state before
         IRSession = session : MiningProps = mining : DocTypeProps = barcodes : OCRSettings = ocr : PDFSettings = pdf
-        strPrivacyAuditConn = auditConn : strAuditConn = auditMain : SettingDatabaseFile = settingsDB : RunningAsService = service
+        strPrivacyAuditConn = auditConn : strAuditConn = auditMain : SettingDatabaseFile = settingsDB : indexConnString = settingsConn : RunningAsService = service
         If err IsNot Nothing Then Throw New Exception("on the STA thread: " & err.Message & "; shown: " & String.Join(" / ", Shown), err)
     End Sub
 
@@ -52,7 +54,8 @@ Friend Module FormRun
                 CType(f, frmUserLogin).btnCancel.PerformClick()
             ElseIf f.GetType.Name = "MessageBoxForm" Then
                 text = "message box: " & f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
-                f.Close()
+                Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Yes")
+                If yes IsNot Nothing AndAlso AnswerYes.Any(Function(a) text.Contains(a)) Then yes.PerformClick() Else f.Close()
             ElseIf TypeOf f Is DevComponents.DotNetBar.TransientMessageWindow Then
                 text = String.Join(" ", f.Controls(0).Controls.OfType(Of Label).Select(Function(l) l.Text))
             End If

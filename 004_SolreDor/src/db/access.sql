@@ -1,5 +1,5 @@
 -- Schema of the program's Access (.mdb) databases, as the Jet stand-in (stubs/JetOleDb, SQLite) creates a
--- new one: settings/profiles, index profiles and index, and the Access audit DB. Empty tables.
+-- new one: settings/profiles, index profiles and index, and the Access audit DB. Empty tables but one row.
 CREATE TABLE DocType (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, SampleFile TEXT, SourceFolder TEXT,
   DestinationFolder TEXT, BackupFolder TEXT, FileRenameString TEXT, FolderString TEXT, WorkflowName TEXT,
   MineBarcodes BIT DEFAULT 0, MineText BIT DEFAULT 0, SearchablePDF BIT DEFAULT 0, SplitFiles BIT DEFAULT 0,
@@ -7,6 +7,8 @@ CREATE TABLE DocType (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, S
   SaveToDITClouds BIT DEFAULT 0, WatchDITC BIT DEFAULT 0, EmailFile BIT DEFAULT 0, QAConfidence INTEGER DEFAULT 0,
   SplitCount INTEGER DEFAULT 0, AnchorString TEXT, AnchorLeft INTEGER, AnchorTop INTEGER, AnchorX INTEGER,
   AnchorY INTEGER, AnchorWidth INTEGER, AnchorHeight INTEGER);
+-- The Composer's own document type, which its main window loads at start.
+INSERT INTO DocType (DocClassName) VALUES ('Composer');
 CREATE TABLE DocTypeZones (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, ZoneNumber INTEGER,
   FieldName TEXT, ZoneLocation TEXT, RegexRule TEXT, OCRChars TEXT, OCRRegion TEXT, Page INTEGER);
 CREATE TABLE PrivacyScripts (ID INTEGER PRIMARY KEY AUTOINCREMENT, PatternName TEXT, WorkflowName TEXT,
@@ -15,13 +17,14 @@ CREATE TABLE PrivacyScripts (ID INTEGER PRIMARY KEY AUTOINCREMENT, PatternName T
 CREATE TABLE AuditSettings (AuditInfractions INTEGER, AuditDetails INTEGER, PrivacyMethod INTEGER);
 CREATE TABLE CloudStorage (ID INTEGER PRIMARY KEY AUTOINCREMENT, CloudName TEXT, CloudType TEXT, IOType TEXT,
   Field1 TEXT, Field2 TEXT, Field3 TEXT, Field4 TEXT);
-CREATE TABLE Connections (ID INTEGER PRIMARY KEY AUTOINCREMENT, ConnectionName TEXT, DBType TEXT, ServerName TEXT,
-  DatabaseName TEXT, LoginName TEXT, LoginPassword TEXT, DSNName TEXT, TableName TEXT, AccessDB TEXT,
-  InternalProfiles BIT DEFAULT 0);
 CREATE TABLE dbindex (ID INTEGER PRIMARY KEY AUTOINCREMENT, IndexName TEXT, FieldName TEXT, DataType TEXT,
   DefaultValue TEXT, ShowUI BIT DEFAULT 0, DisplayName TEXT, InputBoxType TEXT, Required BIT DEFAULT 0,
   AllowModify BIT DEFAULT 0, DisplayOrder INTEGER DEFAULT 0, DropDownSourceTable TEXT, DropDownTextField TEXT,
   DropDownValueField TEXT, DropDownAllowAddNew BIT DEFAULT 0, AllowedCharacters TEXT, RegexRule TEXT);
+-- The index profiles: one per IndexName of dbindex (the profile editor saves its fields there, the
+-- profile delete removes them), each indexing into the Documents table of this same file.
+CREATE VIEW Connections AS SELECT DISTINCT IndexName AS ConnectionName, 'Access' AS DBType,
+  (SELECT file FROM pragma_database_list WHERE name = 'main') AS AccessDB FROM dbindex;
 CREATE TABLE SearchFilters (ID INTEGER PRIMARY KEY AUTOINCREMENT, FilterName TEXT, SQLString TEXT, DBName TEXT);
 CREATE TABLE Documents (ID INTEGER PRIMARY KEY AUTOINCREMENT, Title TEXT, DocType TEXT, FilePath TEXT, UniqueID TEXT);
 CREATE TABLE dbLanguage (ID TEXT PRIMARY KEY, FormObj TEXT, English TEXT, Dutch TEXT, German TEXT, French TEXT,

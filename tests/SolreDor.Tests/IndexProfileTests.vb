@@ -1,0 +1,195 @@
+Imports System.Windows.Forms
+Imports SolreDor
+Imports SolreDor.ModCCP
+Imports SolreDor.mIndexFile
+Imports SolreDor.ModDB
+Imports SolreDor.ModuleStartUp
+
+''' <summary>
+''' Index profiles (issue 16): the profile editor's own OleDb calls reach the Jet stand-in, a saved
+''' profile is listed, documents are indexed with it and found by a search.
+''' </summary>
+Public Class IndexProfileTests
+    ''' <summary>A new profile's name is the name of the program's INI file: a new one for each test.</summary>
+    Private Shared Function UseNewIniFile() As String
+        Dim name As String = "Index" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        DefaultiniFile = App_Path() & "\settings\" & name & ".ini"
+        Return name
+    End Function
+
+    ''' <summary>A profile of a previous session (the editor's filepath, Client: text, DocDate: date) in the main window's settings DB.</summary>
+    Private Shared Function SavedProfile() As String
+        Dim name As String = "Index" & Guid.NewGuid.ToString("N").Substring(0, 8), resp As String = ""
+        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password="
+        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType) VALUES ('" &
+                                 name & "', 'filepath', 'Text', '%filepath', No, 'FilePath', 'TextBox ')", conn, "access", resp), resp)
+        For Each f As String() In {New String() {"Client", "Text", "1"}, New String() {"DocDate", "Date", "2"}}
+            Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder) VALUES ('" &
+                                     name & "', '" & f(0) & "', '" & f(1) & "', Yes, '" & f(0) & "', 'TextBox', Yes, " & f(2) & ")", conn, "access", resp), resp)
+            InsertDocumentsColumn(f(0), conn, "Text")
+        Next
+        Return name
+    End Function
+
+    ''' <summary>The user fills in frmIndexField when the editor's Add opens it.</summary>
+    Private Shared Sub AddField(editor As frmIndexSettings, name As String, type As String)
+        DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexField,
+                              Sub(d)
+                                  Dim fld As frmIndexField = CType(d, frmIndexField)
+                                  fld.txtFieldName.Text = name
+                                  fld.combType.SelectedItem = type
+                                  fld.cmdOK.PerformClick()
+                              End Sub)
+        editor.btnIndexAdd.PerformClick()
+    End Sub
+
+    ''' <summary>The user picks a file in the open dialog when it shows.</summary>
+    Private Shared Sub PickFile(file As String)
+        DbJobTests.AnswerNext(Function(d) d.GetType.Name = "DialogForm",
+                              Sub(d)
+                                  d.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
+                                  d.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                              End Sub)
+    End Sub
+
+    Private Shared Function FieldList() As String
+        If Not LoadIndexSettings() Then Return ""
+        Return String.Join(",", IndexDataSet.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("FieldName") & ":" & r("DataType")))
+    End Function
+
+    <Fact>
+    Public Sub IndexProfileIsCreatedListedAfterARestartEditedAndDeleted()
+        Dim ini As String = DefaultiniFile, index As IndexingDef = IndexProps
+        Dim profile As String = UseNewIniFile()
+        Dim created, edited, editorList, deleted As String, listedAtStart, listedAfterRestart, listedAfterDelete As Boolean
+        Try
+            OnSta(Sub()
+                      AnswerYes.Add("would you like it added?")
+                      Using f As frmMain = OpenMainWindow()
+                          listedAtStart = f.combIndexProfile.Items.Contains(profile)
+                          f.TabSettingsIndexing.PerformClick()
+                          ' the profile indexes into an Access DB: the settings file itself
+                          f.rbIndexAccess.Checked = True
+                          f.txtIndexAccessDB.Text = SettingDatabaseFile
+                          DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexSettings,
+                                                Sub(d)
+                                                    AddField(CType(d, frmIndexSettings), "Client", "Text")
+                                                    AddField(CType(d, frmIndexSettings), "DocDate", "Date")
+                                                    CType(d, frmIndexSettings).cmdSave.PerformClick()
+                                                End Sub)
+                          f.btnProfileAdd.PerformClick()
+                          created = FieldList()
+                      End Using
+                      IndexProps = index
+                      Using f As frmMain = OpenMainWindow()
+                          listedAfterRestart = f.combIndexProfile.Items.Contains(profile)
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexSettings,
+                                                Sub(d)
+                                                    editorList = String.Join(",", CType(d, frmIndexSettings).lvfields.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+                                                    AddField(CType(d, frmIndexSettings), "Amount", "Numeric")
+                                                    CType(d, frmIndexSettings).cmdSave.PerformClick()
+                                                End Sub)
+                          f.btnEditIndexProfile.PerformClick()
+                          edited = FieldList()
+                          AnswerYes.Add("delete the Index Profile")
+                          f.btnProfileDelete.PerformClick()
+                          listedAfterDelete = f.combIndexProfile.Items.Contains(profile)
+                          deleted = FieldList()
+                      End Using
+                  End Sub)
+            Assert.False(listedAtStart)
+            Assert.Equal("filepath:Text,Client:Text,DocDate:Date", created)
+            Assert.True(listedAfterRestart)
+            Assert.Equal("filepath,Client,DocDate", editorList)
+            Assert.Equal("filepath:Text,Client:Text,DocDate:Date,Amount:Numeric", edited)
+            Assert.False(listedAfterDelete)
+            Assert.Equal("", deleted)
+        Finally
+            File.Delete(DefaultiniFile)
+            DefaultiniFile = ini : IndexProps = index
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ALoadedDocumentIsIndexedWithTheProfilesFields()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile()
+        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile, fields As String = "", indexed As DataSet = Nothing
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Directory.CreateDirectory(dest)
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.txtDocTypeDestFolder.Text = dest
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          fields = String.Join(",", f.PanelIndexFile.Controls.OfType(Of TextBox).Select(Function(t) t.Tag))
+                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "O'Neil"
+                          f.btnIndexDoc2.PerformClick()
+                          WaitFor(Function() Shown.Any(Function(m) m.Contains("Indexed as")))
+                          indexed = getDataSet("SELECT * FROM Documents WHERE Client='O''Neil' AND FilePath LIKE '%" & profile & ".pdf'", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & SettingDatabaseFile, "access")
+                      End Using
+                  End Sub)
+            Assert.Equal("Client,DocDate", fields)
+            Assert.Contains(Shown, Function(m) m.Contains("Indexed as " & dest))
+            Assert.True(File.Exists(dest & "/" & profile & ".pdf"))
+            Assert.Equal(1, indexed.Tables(0).Rows.Count)
+        Finally
+            IndexProps = index
+            File.Delete(pdf)
+            Directory.Delete(dest, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASearchListsTheDocumentsIndexedWithAValue()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), client As String = "Acme " & profile, found As String = ""
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.RibbonTabSearch.PerformClick()
+                          f.cmbSearchDB2.SelectedItem = profile
+                          For Each d As String In {"a", "b"}
+                              Assert.True(IndexToDB({"Client", "DocDate"}, {client, "01/02/2026"}, 2, "/tmp/" & profile & d & ".pdf", Guid.NewGuid.ToString))
+                          Next
+                          Assert.True(IndexToDB({"Client"}, {"Other " & profile}, 1, "/tmp/" & profile & "c.pdf", Guid.NewGuid.ToString))
+                          f.numSearchSize.Value = 10
+                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = client
+                          f.btnIndexingSearch1.PerformClick()
+                          found = f.TreeGXSearch.Nodes(0).Text
+                      End Using
+                  End Sub)
+            Assert.Equal("2 Results Of 2", found)
+        Finally
+            IndexProps = index
+        End Try
+    End Sub
+
+    ''' <summary>A language other than English loads its texts from the dbLanguage table.</summary>
+    <Fact>
+    Public Sub LanguageTextsLoadFromTheSettingsDB()
+        Dim session As IRSessionDef = IRSession, texts As Hashtable = langMainDic, resp As String = ""
+        Dim ini As String = "/tmp/" & Guid.NewGuid.ToString("N") & ".ini", db As String = SettingDatabaseFile, text As String = ""
+        File.WriteAllText(ini, "[General]" & vbLf & "Language=Dutch" & vbLf)
+        Try
+            OnSta(Sub()
+                      SettingDatabaseFile = "/tmp/" & Guid.NewGuid.ToString("N") & ".mdb"
+                      Assert.True(InsertRecord("INSERT INTO dbLanguage (ID, FormObj, English, Dutch) VALUES ('77', 'btnIndexDoc2', 'Index', 'Indexeren')",
+                                               "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & SettingDatabaseFile, "access", resp), resp)
+                      loadLanguages(ini)
+                      text = GetLanguageText("77", "Index")
+                      File.Delete(SettingDatabaseFile)
+                  End Sub)
+            Assert.Equal("Indexeren", text)
+            Assert.Empty(Shown)
+        Finally
+            IRSession = session : langMainDic = texts
+            File.Delete(ini)
+        End Try
+    End Sub
+End Class
