@@ -31,6 +31,10 @@ Public Class IndexProfileTests
         Return name
     End Function
 
+    Private Shared Sub DeleteProfile(name As String)
+        InsertRecord("DELETE * FROM dbindex WHERE IndexName='" & name & "'", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb", "access", "")
+    End Sub
+
     ''' <summary>The user fills in frmIndexField when the editor's Add opens it.</summary>
     Private Shared Sub AddField(editor As frmIndexSettings, name As String, type As String)
         DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexField,
@@ -140,7 +144,7 @@ Public Class IndexProfileTests
             Assert.True(File.Exists(dest & "/" & profile & ".pdf"))
             Assert.Equal(1, indexed.Tables(0).Rows.Count)
         Finally
-            IndexProps = index
+            IndexProps = index : DeleteProfile(profile)
             File.Delete(pdf)
             Directory.Delete(dest, True)
         End Try
@@ -166,7 +170,7 @@ Public Class IndexProfileTests
                   End Sub)
             Assert.Equal("2 Results Of 2", found)
         Finally
-            IndexProps = index
+            IndexProps = index : DeleteProfile(profile)
         End Try
     End Sub
 
