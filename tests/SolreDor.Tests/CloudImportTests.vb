@@ -83,17 +83,18 @@ Public Class CloudImportTests
             Dim loaded As Byte() = Nothing
             Dim err As Exception = Nothing
             OnSta(Sub()
-                      Using c As New frmCloudStorage("Add", "", "", "", "", "", "", "")
-                          c.Show()
-                          c.cmbCloudType.SelectedItem = c.ComboItemAmazon
-                          c.cmbCloudIOType.SelectedItem = c.ComboItemSource
-                          c.txtCloudStorageName.Text = cloudName
-                          c.txtCloud1.Text = "AKIDEXAMPLE"
-                          c.txtCloud2.Text = "secret"
-                          c.txtCloud3.Text = "inbox"
-                          c.btnSave.PerformClick()
-                      End Using
                       Using f As frmMain = OpenMainWindow()
+                          ' the main window's load picks the settings file that the connection is saved in, as when a user opens frmCloudStorage from it
+                          Using c As New frmCloudStorage("Add", "", "", "", "", "", "", "")
+                              c.Show()
+                              c.cmbCloudType.SelectedItem = c.ComboItemAmazon
+                              c.cmbCloudIOType.SelectedItem = c.ComboItemSource
+                              c.txtCloudStorageName.Text = cloudName
+                              c.txtCloud1.Text = "AKIDEXAMPLE"
+                              c.txtCloud2.Text = "secret"
+                              c.txtCloud3.Text = "inbox"
+                              c.btnSave.PerformClick()
+                          End Using
                           WhenShown(Of frmLoadCloudFiles)(Sub(d)
                                                               PickConnection(d, cloudName)
                                                               listed.AddRange(d.lvCloudFiles.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
