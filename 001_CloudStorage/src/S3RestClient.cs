@@ -22,7 +22,7 @@ namespace CloudStorage {
 		private readonly ICloudClient tlsEvents;
 		private readonly RequestSigner signer;
 		private string accessKey = "", secretKey = "", bucket = "", region = "us-east-1", range = "", versionId = "";
-		private string versionMarker = "", partMarker = "", otherHeaders = "";
+		private string versionMarker = "", partMarker = "", otherHeaders = "", url = "";
 		private int serviceProvider, timeout = 60;
 		private bool useSSL = true, useVirtualHosting = true;
 		private byte[] objectData = new byte[0];
@@ -90,10 +90,12 @@ namespace CloudStorage {
 		public ObjectList2 QueryParams() { return queryParams; }
 		public ObjectList2 ParsedHeaders() { return parsedHeaders; }
 
-		/// <summary>The service's address: the CloudStorageS3URL setting, else the provider's endpoint for the region.</summary>
+		/// <summary>The service's address: the one set by Config("URL=..."), else the CloudStorageS3URL setting, else the
+		/// provider's endpoint for the region.</summary>
 		public string ServiceUrl() {
-			string url = Setting("CloudStorageS3URL");
-			if (!string.IsNullOrEmpty(url)) return url.TrimEnd('/');
+			if (url != "") return url;
+			string setting = Setting("CloudStorageS3URL");
+			if (!string.IsNullOrEmpty(setting)) return setting.TrimEnd('/');
 			string scheme = useSSL ? "https://" : "http://";
 			switch (serviceProvider) {
 				case 1: return scheme + region + ".digitaloceanspaces.com";
@@ -109,20 +111,20 @@ namespace CloudStorage {
 			string key = objectName == null ? "" : "/" + string.Join("/", Array.ConvertAll(objectName.Split('/'), TextFormat.UrlEncode));
 			if (string.IsNullOrEmpty(bucketName)) return baseUrl + "/";
 			// Virtual-hosted style (bucket.host) for the provider's endpoint; a set endpoint is taken as it is (path style).
-			if (useVirtualHosting && string.IsNullOrEmpty(Setting("CloudStorageS3URL"))) {
+			if (useVirtualHosting && url == "" && string.IsNullOrEmpty(Setting("CloudStorageS3URL"))) {
 				int hostStart = baseUrl.IndexOf("://", StringComparison.Ordinal) + 3;
 				return baseUrl.Substring(0, hostStart) + bucketName + "." + baseUrl.Substring(hostStart) + (key == "" ? "/" : key);
 			}
 			return baseUrl + "/" + bucketName + key;
 		}
 
-		/// <summary>A "name=value" setting (URL and Region read and set, the others read); returns the value read.</summary>
+		/// <summary>A "name" or "name=value" setting (URL and Region read and set, LastCanonicalRequest read); returns the value.</summary>
 		public string Config(string configurationString) {
 			string s = configurationString ?? "";
 			int eq = s.IndexOf('=');
 			string name = (eq < 0 ? s : s.Substring(0, eq)).Trim(), value = eq < 0 ? null : s.Substring(eq + 1).Trim();
 			if (name.Equals("Region", StringComparison.OrdinalIgnoreCase)) { if (value != null) SetRegion(value); return region; }
-			if (name.Equals("URL", StringComparison.OrdinalIgnoreCase) && value == null) return ServiceUrl();
+			if (name.Equals("URL", StringComparison.OrdinalIgnoreCase)) { if (value != null) url = value.TrimEnd('/'); return ServiceUrl(); }
 			if (name.Equals("LastCanonicalRequest", StringComparison.OrdinalIgnoreCase) && value == null) return signer.GetCanonicalRequest();
 			throw new ApiException(201, "Unknown configuration setting: " + name);
 		}
@@ -151,18 +153,18 @@ namespace CloudStorage {
 				int colon = line.IndexOf(':');
 				if (colon > 0) h.Add(new NameValuePair(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim()));
 			}
-			StringBuilder url = new StringBuilder(Url(bucketName, objectName));
+			StringBuilder address = new StringBuilder(Url(bucketName, objectName));
 			for (int i = 0; i < q.Count; i++) {
 				NameValuePair p = (NameValuePair)q[i];
-				url.Append(i == 0 ? '?' : '&').Append(TextFormat.UrlEncode(p.GetName())).Append('=').Append(TextFormat.UrlEncode(p.GetValue()));
+				address.Append(i == 0 ? '?' : '&').Append(TextFormat.UrlEncode(p.GetName())).Append('=').Append(TextFormat.UrlEncode(p.GetValue()));
 			}
 			string payloadHash;
 			using (SHA256 sha = SHA256.Create()) payloadHash = RequestSigner.Hex(sha.ComputeHash(body ?? new byte[0]));
 			TextBuffer authorization = new TextBuffer();
 			signer.SetCredentials(accessKey, secretKey, "s3");
-			signer.Sign(false, method, region, url.ToString(), q, h, payloadHash, authorization);
+			signer.Sign(false, method, region, address.ToString(), q, h, payloadHash, authorization);
 
-			HttpWebRequest req = (HttpWebRequest)WebRequest.Create(url.ToString());
+			HttpWebRequest req = (HttpWebRequest)WebRequest.Create(address.ToString());
 			req.Method = method;
 			req.AllowAutoRedirect = false;
 			if (proxy != null && proxy.GetServer() != "") {
@@ -461,6 +463,8 @@ namespace CloudStorage {
 		public string GetBucketLocation() { return Wait(GetBucketLocationAsync(CancellationToken.None)); }
 		public void GetObject(string objectName) { Wait(GetObjectAsync(objectName, CancellationToken.None)); }
 		public void GetObjectInfo(string objectName) { Wait(GetObjectInfoAsync(objectName, CancellationToken.None)); }
+		public void ListBuckets(Action<string, string> onBucket) { Wait(ListBucketsAsync(onBucket, CancellationToken.None)); }
+		public void ListObjects() { Wait(ListObjectsAsync(CancellationToken.None)); }
 		/// <summary>Lets the events and continuations that wait for this thread run.</summary>
 		public void DoEvents() { Thread.Yield(); }
 	}
