@@ -47,6 +47,12 @@ namespace nsoftware.async.CloudStorage {
 			get { try { return new S3ObjectList(obj.Objects(), true); } catch (ApiException ex) { throw new CloudStorageS3Exception(ex); } }
 		}
 
+		/// <summary>The headers of the last response (GetObjectInfo: the object's).</summary>
+		[Browsable(false)]
+		public HeaderList ParsedHeaders {
+			get { try { return new HeaderList(obj.ParsedHeaders(), true); } catch (ApiException ex) { throw new CloudStorageS3Exception(ex); } }
+		}
+
 		/// <summary>Whether GetObject may replace an existing LocalFile.</summary>
 		[DefaultValue(false)]
 		public bool Overwrite {
