@@ -182,6 +182,7 @@ namespace CloudStorage {
 			}
 			req.Headers["Authorization"] = authorization.GetText();
 			parsedHeaders.Clear();
+			events?.FireLog(1, method + " " + address, "Request");
 			current = req;
 			using (CancellationTokenSource cts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken)) {
 				if (timeout > 0) cts.CancelAfter(timeout * 1000);
@@ -192,6 +193,7 @@ namespace CloudStorage {
 							events?.FireStartTransfer(0);
 							using (Stream s = await req.GetRequestStreamAsync().ConfigureAwait(false)) await s.WriteAsync(body, 0, body.Length).ConfigureAwait(false);
 							events?.FireTransfer(0, body.Length, 100, body);
+							events?.FireProgress(0, body.Length, body.Length, 100);
 							events?.FireEndTransfer(0);
 						}
 						using (HttpWebResponse resp = (HttpWebResponse)await req.GetResponseAsync().ConfigureAwait(false)) {
@@ -227,6 +229,7 @@ namespace CloudStorage {
 		}
 
 		private async Task<Response> ReadAsync(HttpWebResponse resp, bool readBody) {
+			events?.FireLog(1, (int)resp.StatusCode + " " + resp.StatusDescription, "Response");
 			foreach (string name in resp.Headers.AllKeys) {
 				parsedHeaders.Add(new Header(name, resp.Headers[name]));
 				events?.FireHeader(name, resp.Headers[name]);
@@ -239,6 +242,7 @@ namespace CloudStorage {
 				r.Body = m.ToArray();
 			}
 			events?.FireTransfer(1, r.Body.Length, 100, r.Body);
+			events?.FireProgress(1, r.Body.Length, r.Body.Length, 100);
 			events?.FireEndTransfer(1);
 			return r;
 		}
