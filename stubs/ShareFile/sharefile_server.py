@@ -14,7 +14,8 @@ Requests:
   GET    /sf/v3/Items(id)/Children            -> {"odata.count", "value": [items]}
   POST   /sf/v3/Items(id)/Folder              {"Name": ...}           -> the new folder
   POST   /sf/v3/Items(id)/Upload?fileName=F[&overwrite=true]          -> {"ChunkUri": .../upload/<token>}
-  POST   <ChunkUri>[?fmt=json]                the file's bytes (raw body) -> {"error": false, "value": [{"id", ...}]}
+  POST   <ChunkUri>[?fmt=json]                the file's bytes (raw body) -> {"error": false, "value": [{"id", ...}]};
+                                              resumable: one chunk a call at byteOffset=N, the last with finish=true
   GET    /sf/v3/Items(id)/Download            -> the file's bytes
   DELETE /sf/v3/Items(id)                     -> 204
 Start: python3 sharefile_server.py [--port 0] [--data DIR]; it prints its base URL (".../sf/v3") on the first line.
@@ -76,7 +77,7 @@ class Handler(BaseHTTPRequestHandler):
         if method == "POST" and path == "/oauth/token":
             return self.token()
         if method == "POST" and path.startswith("/upload/"):
-            return self.upload(path[len("/upload/"):])
+            return self.upload(path[len("/upload/"):], query)
         if not path.startswith("/sf/v3/"):
             return self.error(404, "No such resource")
         auth = self.headers.get("Authorization", "")
@@ -104,7 +105,7 @@ class Handler(BaseHTTPRequestHandler):
                 shutil.rmtree(full) if os.path.isdir(full) else os.remove(full)
                 return self.answer(204)
             if rest == "/Children" and method == "GET" and os.path.isdir(full):
-                value = [item(os.path.join(rel, n)) for n in sorted(os.listdir(full))]
+                value = [item(os.path.join(rel, n)) for n in sorted(os.listdir(full)) if not n.startswith(".upload-")]
                 return self.answer(200, {"odata.count": len(value), "value": value})
             if rest == "/Folder" and method == "POST" and os.path.isdir(full):
                 name = os.path.basename(json.loads(self.body() or b"{}").get("Name", ""))
@@ -138,13 +139,20 @@ class Handler(BaseHTTPRequestHandler):
         self.answer(200, {"access_token": access, "refresh_token": refresh, "token_type": "bearer", "expires_in": 28800,
                           "appcp": host, "apicp": host, "subdomain": "local"})
 
-    def upload(self, token):
+    def upload(self, token, query):
+        """One-shot upload, or a resumable one in chunks (byteOffset, finish=true on the last)."""
         with lock:
-            target = uploads.pop(token, None)
+            target = uploads.get(token)
             if target is None:
                 return self.error(404, "Unknown upload")
             rel, name, overwrite = target
-            data = self.body()
+            part = os.path.join(DATA, ".upload-" + token)
+            with open(part, "r+b" if os.path.exists(part) else "wb") as f:
+                f.seek(int(query.get("byteOffset", "0")))
+                f.write(self.body())
+            if "finish" in query and query["finish"].lower() != "true":
+                return self.answer(200, {"error": False, "value": []})
+            del uploads[token]
             path = os.path.join(DATA, rel, name)
             if os.path.exists(path) and not overwrite:
                 stem, ext = os.path.splitext(name)
@@ -152,10 +160,9 @@ class Handler(BaseHTTPRequestHandler):
                 while os.path.exists(os.path.join(DATA, rel, "%s (%d)%s" % (stem, n, ext))):
                     n += 1
                 path = os.path.join(DATA, rel, "%s (%d)%s" % (stem, n, ext))
-            with open(path, "wb") as f:
-                f.write(data)
+            os.replace(part, path)
             new = item(os.path.relpath(path, DATA))
-            self.answer(200, {"error": False, "value": [{"id": new["Id"], "filename": new["Name"], "size": len(data)}]})
+            self.answer(200, {"error": False, "value": [{"id": new["Id"], "filename": new["Name"], "size": new["FileSizeBytes"]}]})
 
     def do_GET(self): self.route("GET")
     def do_POST(self): self.route("POST")
