@@ -24,6 +24,8 @@ namespace CloudStorage {
 		public static string GetAddress(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Address.ToString(); }
 		public static int GetPort(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Port; }
 		public static string GetHostName() { return Dns.GetHostName(); }
+		/// <summary>A text reader over a stream in a charset.</summary>
+		public static System.IO.TextReader r(System.IO.Stream stream, string charset) { return new System.IO.StreamReader(stream, ByteEncoder.Get(charset)); }
 	}
 
 	/// <summary>The sync family's counterpart of CollectionUtil.</summary>

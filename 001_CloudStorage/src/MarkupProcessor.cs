@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage
 {
-	internal sealed class MarkupProcessor : CharsetHolder, IMarkupProcessor, IProcessingOptions
+	internal sealed partial class MarkupProcessor : CharsetHolder, IMarkupProcessor, IProcessingOptions
 	{
 		private XmlTextParser parser = null;
 

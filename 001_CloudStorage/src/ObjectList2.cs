@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 
 namespace CloudStorage {
-	/// <summary>The async family's object list (also used as a stack: I pushes, l pops, v tests for empty).</summary>
+	/// <summary>The async family's object list (also used as a stack: I pushes, l peeks, a(Count - 1) pops, v tests for empty).</summary>
 	internal sealed class ObjectList2 : IEnumerable {
 		private readonly ArrayList items = new ArrayList();
 
@@ -23,12 +23,9 @@ namespace CloudStorage {
 		public void Clear() { items.Clear(); }
 		/// <summary>True when the list is empty.</summary>
 		public bool v() { return items.Count == 0; }
-		/// <summary>Removes and returns the last item (null when empty).</summary>
+		/// <summary>The last item (null when empty).</summary>
 		public object l() {
-			if (items.Count == 0) return null;
-			object last = items[items.Count - 1];
-			items.RemoveAt(items.Count - 1);
-			return last;
+			return items.Count == 0 ? null : items[items.Count - 1];
 		}
 		public int C() { return items.Count; }
 		public object C(int index) { return items[index]; }

@@ -52,7 +52,8 @@ namespace CloudStorage {
 		public static string[] mf(string text, string separator) { return J(text, separator, false, false); }
 		public static long VD(string text) { return TextFormat.ParseLong(text); }
 		public static long VT(string text) { return TextFormat.ParseLong(text); }
-		public static int Vn(string text) { return (int)TextFormat.ParseLong(text); }
+		/// <summary>Parses a hexadecimal number (an XML "&#x41;" reference); throws when it is not one.</summary>
+		public static int Vn(string text) { return int.Parse((text ?? "").Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture); }
 		/// <summary>URL-decodes text.</summary>
 		public static string T(string text) { return TextFormat.UrlDecode(text); }
 		/// <summary>True when every char is ASCII.</summary>

@@ -4,7 +4,7 @@ using System.Text;
 using System.Threading;
 using System.Threading.Tasks;
 namespace CloudStorage {
-  internal sealed class XmlTextParser : CharsetHolder {
+  internal sealed partial class XmlTextParser : CharsetHolder {
     private NamespaceScope namespaceScope;
     private string extraNameChars;
     private string extraWhitespaceChars;
@@ -1232,7 +1232,7 @@ namespace CloudStorage {
           IList<NamespaceDeclaration> declarations = namespaceScope.J();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {
-              OnEndPrefixMapping(declarations[index].e());
+              OnEndPrefixMapping(declarations[index].Prefix());
             }
           }
           namespaceScope.q();
@@ -1288,7 +1288,7 @@ namespace CloudStorage {
           IList<NamespaceDeclaration> declarations = namespaceScope.J();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {
-              OnEndPrefixMapping(declarations[index].e());
+              OnEndPrefixMapping(declarations[index].Prefix());
             }
           }
           namespaceScope.q();

@@ -1,0 +1,16 @@
+namespace CloudStorage {
+	/// <summary>A component's charset: text to bytes (o) and bytes to text (Y) (part AB, issue 17).</summary>
+	internal sealed class TextDecoder {
+		private string charset;
+
+		public TextDecoder(string charset) { this.charset = charset ?? ""; }
+
+		/// <summary>The charset's name.</summary>
+		public string q() { return charset; }
+		/// <summary>Sets the charset.</summary>
+		public void D(string name) { charset = name ?? ""; }
+		public void W(string name) { D(name); }
+		public byte[] o(string text) { return ByteEncoder.v(text, charset); }
+		public string Y(byte[] data) { return ByteEncoder.e(data, charset); }
+	}
+}

@@ -1,0 +1,344 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading.Tasks;
+
+// The DOM, names, namespaces and helpers of XmlTextParser (part AB, issue 17), written from its calls.
+namespace CloudStorage {
+	/// <summary>An element name: prefix (e), local name (iqm), namespace URI (Q) and the name as written (d).</summary>
+	internal sealed class QualifiedName {
+		public readonly string e;
+		public readonly string iqm;
+		public string Q;
+		public readonly string d;
+
+		public QualifiedName(string name) : this("", name, "", name) { }
+
+		public QualifiedName(string prefix, string localName, string uri, string name) {
+			e = prefix ?? "";
+			iqm = localName ?? "";
+			Q = uri ?? "";
+			d = name ?? "";
+		}
+	}
+
+	/// <summary>One xmlns declaration: its namespace URI (e()) and prefix.</summary>
+	internal sealed class NamespaceDeclaration {
+		private readonly string uri;
+		private readonly string prefix;
+
+		public NamespaceDeclaration(string uri, string prefix) {
+			this.uri = uri ?? "";
+			this.prefix = prefix ?? "";
+		}
+
+		public string e() { return uri; }
+		public string Prefix() { return prefix; }
+	}
+
+	/// <summary>The namespace declarations in force: one scope per open element.</summary>
+	internal sealed class NamespaceScope {
+		private readonly List<List<NamespaceDeclaration>> scopes = new List<List<NamespaceDeclaration>>();
+
+		public NamespaceScope() { p(); }
+
+		/// <summary>Back to the document scope: no prefix and the "xml" prefix only.</summary>
+		public void p() {
+			scopes.Clear();
+			List<NamespaceDeclaration> document = new List<NamespaceDeclaration>();
+			document.Add(new NamespaceDeclaration("", ""));
+			document.Add(new NamespaceDeclaration("http://www.w3.org/XML/1998/namespace", "xml"));
+			scopes.Add(document);
+		}
+
+		/// <summary>Opens the scope of an element.</summary>
+		public void C() { scopes.Add(null); }
+
+		/// <summary>Closes the innermost scope; the document scope stays.</summary>
+		public void q() { if (scopes.Count > 1) scopes.RemoveAt(scopes.Count - 1); }
+
+		/// <summary>Declares a prefix in the innermost scope.</summary>
+		public void x(NamespaceDeclaration declaration) {
+			int last = scopes.Count - 1;
+			if (scopes[last] == null) scopes[last] = new List<NamespaceDeclaration>();
+			scopes[last].Add(declaration);
+		}
+
+		/// <summary>The declarations of the innermost scope, or null.</summary>
+		public IList<NamespaceDeclaration> J() { return scopes[scopes.Count - 1]; }
+
+		/// <summary>The innermost declaration of a prefix, or null when it is not declared.</summary>
+		public NamespaceDeclaration I(string prefix) {
+			prefix = prefix ?? "";
+			for (int level = scopes.Count - 1; level >= 0; level--) {
+				List<NamespaceDeclaration> scope = scopes[level];
+				if (scope == null) continue;
+				for (int index = scope.Count - 1; index >= 0; index--) {
+					if (scope[index].Prefix().Equals(prefix)) return scope[index];
+				}
+			}
+			return null;
+		}
+	}
+
+	/// <summary>An attribute of an element: local name (g()), namespace URI, prefix (H()) and value (S()).</summary>
+	internal sealed class XmlAttribute {
+		private readonly string localName;
+		private string uri;
+		private readonly string prefix;
+		private readonly string value;
+
+		public XmlAttribute(string localName, string uri, string prefix, string value) {
+			this.localName = localName ?? "";
+			this.uri = uri ?? "";
+			this.prefix = prefix ?? "";
+			this.value = value ?? "";
+		}
+
+		public string g() { return localName; }
+		public string H() { return prefix; }
+		public string S() { return value; }
+		public string Uri() { return uri; }
+		public void C(string namespaceUri) { uri = namespaceUri ?? ""; }
+	}
+
+	/// <summary>Hands out one string instance per distinct name, so names compare and store cheaply.</summary>
+	internal sealed class NameAtomizer {
+		private readonly Dictionary<string, string> names = new Dictionary<string, string>();
+
+		public string x(StringBuilder chars, int start, int end) {
+			string name = end > start ? chars.ToString(start, end - start) : "";
+			string known;
+			if (names.TryGetValue(name, out known)) return known;
+			names[name] = name;
+			return name;
+		}
+	}
+
+	/// <summary>The steps of a path, split at a separator; empty steps are dropped.</summary>
+	internal sealed class mfN {
+		private readonly string[] steps;
+		private int next;
+
+		public mfN(string text, string separator) {
+			steps = (text ?? "").Split(new[] { separator }, StringSplitOptions.RemoveEmptyEntries);
+		}
+
+		/// <summary>True while a step is left.</summary>
+		public bool q() { return next < steps.Length; }
+
+		public string Next() { return steps[next++]; }
+	}
+
+	/// <summary>A compiled pattern.</summary>
+	internal sealed class mmu {
+		private readonly Regex regex;
+
+		public mmu(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
+
+		/// <summary>The first match in text.</summary>
+		public mmT C(string text) { return new mmT(regex.Match(text ?? "")); }
+	}
+
+	/// <summary>A match of an mmu pattern: M() found, o(n) group text, S() moves to the next match.</summary>
+	internal sealed class mmT {
+		private Match match;
+
+		public mmT(Match match) { this.match = match; }
+
+		public bool M() { return match.Success; }
+		public string o(int group) { return match.Groups[group].Value; }
+		public bool S() {
+			match = match.NextMatch();
+			return match.Success;
+		}
+	}
+
+	/// <summary>
+	/// An element of the DOM that XmlTextParser builds: its name, attributes (inc), declared namespaces
+	/// (inb), text (ind), children, and offsets into the parser's buffer: start tag (ine), content start
+	/// (B), content end (inf) and element end (D).
+	/// </summary>
+	internal sealed class XmlNode {
+		private readonly XmlNode parent;
+		private readonly QualifiedName name;
+		private readonly List<XmlNode> children = new List<XmlNode>();
+		public readonly ObjectList2 inc;
+		public readonly ObjectList2 inb;
+		public string ind = "";
+		public readonly int ine;
+		public int B;
+		public int inf;
+		public int D;
+
+		public XmlNode(XmlNode parent, QualifiedName name, ObjectList2 attributes, ObjectList2 namespaces, int start, int contentStart) {
+			this.parent = parent;
+			this.name = name;
+			inc = attributes ?? new ObjectList2();
+			inb = namespaces ?? new ObjectList2();
+			ine = start;
+			B = contentStart;
+		}
+
+		public XmlNode Vd() { return parent; }
+		public QualifiedName Name() { return name; }
+		/// <summary>The name as written in the document.</summary>
+		public string uz() { return name.d; }
+		public string Vs() { return ind; }
+		public void S(string text) { ind = text ?? ""; }
+		public int Vu() { return children.Count; }
+		public XmlNode Child(int index) { return children[index]; }
+		public void n(XmlNode child) { children.Add(child); }
+		public void Y(XmlNode child) { children.Remove(child); }
+		public void VO() { children.Clear(); }
+
+		/// <summary>The namespaces in scope: this element's declarations, then its ancestors' not redeclared.</summary>
+		public ObjectList2 VV() {
+			ObjectList2 result = new ObjectList2();
+			HashSet<string> seen = new HashSet<string>();
+			for (XmlNode node = this; node != null; node = node.parent) {
+				foreach (object item in node.inb) {
+					NamespaceDeclaration declaration = item as NamespaceDeclaration;
+					if (declaration != null && seen.Add(declaration.Prefix())) result.Add(declaration);
+				}
+			}
+			return result;
+		}
+
+		/// <summary>The absolute path of this element; an index is added where siblings share its name.</summary>
+		public string VA() {
+			if (parent == null) return "/" + name.d;
+			int position = 0, count = 0;
+			foreach (XmlNode sibling in parent.children) {
+				if (sibling.name.d.Equals(name.d)) {
+					count++;
+					if (sibling == this) position = count;
+				}
+			}
+			return parent.VA() + "/" + name.d + (count > 1 ? "[" + position + "]" : "");
+		}
+
+		/// <summary>
+		/// Follows the steps of a path from this element: "name", "*", "name[n]" (from 1), "name[last()]",
+		/// "." and "..". On an absolute path this element is the document root and the first step names it.
+		/// Returns null when a step finds nothing.
+		/// </summary>
+		public XmlNode e(mfN steps, bool absolute) {
+			XmlNode node = this;
+			bool first = absolute;
+			while (steps.q() && node != null) {
+				string step = steps.Next();
+				if (step.Equals(".")) { first = false; continue; }
+				if (step.Equals("..")) { node = node.parent; first = false; continue; }
+				string stepName = step;
+				string predicate = null;
+				int open = step.IndexOf('[');
+				if (open >= 0 && step.EndsWith("]", StringComparison.Ordinal)) {
+					stepName = step.Substring(0, open);
+					predicate = step.Substring(open + 1, step.Length - open - 2).Trim();
+				}
+				List<XmlNode> candidates = new List<XmlNode>();
+				if (first) {
+					if (node.Matches(stepName)) candidates.Add(node);
+				}
+				else {
+					foreach (XmlNode child in node.children) {
+						if (child.Matches(stepName)) candidates.Add(child);
+					}
+				}
+				first = false;
+				node = Pick(candidates, predicate);
+			}
+			return node;
+		}
+
+		private bool Matches(string stepName) {
+			return stepName.Length == 0 || stepName.Equals("*") || stepName.Equals(name.d) || stepName.Equals(name.iqm);
+		}
+
+		private static XmlNode Pick(List<XmlNode> candidates, string predicate) {
+			if (candidates.Count == 0) return null;
+			if (predicate == null) return candidates[0];
+			if (predicate.Equals("last()")) return candidates[candidates.Count - 1];
+			int index;
+			if (int.TryParse(predicate, out index) && index >= 1 && index <= candidates.Count) return candidates[index - 1];
+			return null;
+		}
+	}
+
+	/// <summary>Feeds a document from a file or a stream into a parser as a whole: reset, parse, end.</summary>
+	internal sealed class ResourceLoader {
+		/// <summary>Parses the file at path.</summary>
+		public async Task J(XmlTextParser parser, string path) {
+			IAuthMethod stream;
+			try {
+				stream = new FileUploadStream(path);
+			}
+			catch (IOException ex) {
+				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.b(ex));
+			}
+			await U(parser, stream, true);
+		}
+
+		/// <summary>Parses the stream's document, building the DOM; closes the stream when close is set.</summary>
+		public async Task U(XmlTextParser parser, IAuthMethod stream, bool close) {
+			try {
+				parser.Reset();
+				parser.SetBuildDom(true);
+				await parser.ParseStreamAsync(stream);
+				parser.Finish(true);
+				parser.SetXPath("/");
+			}
+			finally {
+				if (close) stream.uy();
+			}
+		}
+	}
+
+	/// <summary>
+	/// Reads a DTD file into a parsed DOM: the default values of its ATTLIST declarations are added to
+	/// every element of that name that lacks the attribute.
+	/// </summary>
+	internal sealed class DtdLoader {
+		private static readonly Regex AttList = new Regex("<!ATTLIST\\s+([^\\s>]+)([^>]*)>", RegexOptions.CultureInvariant);
+		private static readonly Regex AttDef = new Regex("([^\\s]+)\\s+(\\([^)]*\\)|[A-Z]+)\\s+(?:#FIXED\\s+)?(\"[^\"]*\"|'[^']*'|#REQUIRED|#IMPLIED)", RegexOptions.CultureInvariant);
+
+		public async Task v(XmlTextParser parser, string path) {
+			string text;
+			try {
+				text = File.ReadAllText(path);
+			}
+			catch (IOException ex) {
+				throw new ApiException(ex, 303, "Could not read DTD file: " + ApiException.b(ex));
+			}
+			Dictionary<string, List<string[]>> defaults = new Dictionary<string, List<string[]>>();
+			foreach (Match list in AttList.Matches(text)) {
+				foreach (Match definition in AttDef.Matches(list.Groups[2].Value)) {
+					string value = definition.Groups[3].Value;
+					if (value.StartsWith("#", StringComparison.Ordinal)) continue;
+					List<string[]> entries;
+					if (!defaults.TryGetValue(list.Groups[1].Value, out entries)) defaults[list.Groups[1].Value] = entries = new List<string[]>();
+					entries.Add(new[] { definition.Groups[1].Value, value.Substring(1, value.Length - 2) });
+				}
+			}
+			Apply(parser.FindNode("/"), defaults);
+		}
+
+		private static void Apply(XmlNode node, Dictionary<string, List<string[]>> defaults) {
+			if (node == null) return;
+			List<string[]> entries;
+			if (defaults.TryGetValue(node.uz(), out entries)) {
+				foreach (string[] entry in entries) {
+					bool present = false;
+					foreach (object item in node.inc) {
+						if (((XmlAttribute)item).g().Equals(entry[0])) present = true;
+					}
+					if (!present) node.inc.Add(new XmlAttribute(entry[0], "", "", entry[1]));
+				}
+			}
+			for (int index = 0; index < node.Vu(); index++) Apply(node.Child(index), defaults);
+		}
+	}
+}
