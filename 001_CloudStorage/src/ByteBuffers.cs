@@ -74,8 +74,13 @@ namespace CloudStorage {
 		public ByteBuffer3(int capacity) : base(capacity) { }
 
 		public void C(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public void p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public void J(byte[] bytes) { Append(bytes); }
+		public ByteBuffer3 p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); return this; }
+		public ByteBuffer3 J(byte[] bytes) { Append(bytes); return this; }
+		public ByteBuffer3 l(byte[] bytes) { Append(bytes); return this; }
+		public void Write(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
+		public void Reset() { count = 0; }
+		/// <summary>Makes room for at least capacity bytes.</summary>
+		public void e(int capacity) { Ensure(capacity); }
 		public void dj(byte b) { AppendByte(b); }
 		public void n(byte b) { AppendByte(b); }
 		public void S(byte b) { AppendByte(b); }

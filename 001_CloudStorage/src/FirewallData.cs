@@ -13,6 +13,7 @@ namespace CloudStorage {
 		private string target = "";
 		private bool autoDetect;
 		private bool enabled = true;
+		private bool connected;
 
 		public FirewallData() { }
 
@@ -38,7 +39,10 @@ namespace CloudStorage {
 		public string GetPassword() { return password; }
 		/// <summary>User agent sent with the tunnel request.</summary>
 		public void T(string value) { userAgent = value ?? ""; }
-		public string T() { return userAgent; }
+		public string GetUserAgent() { return userAgent; }
+		/// <summary>The connection through the firewall is up.</summary>
+		public void Z(bool value) { connected = value; }
+		public bool T() { return connected; }
 		/// <summary>Target named in the tunnel request (type 8).</summary>
 		public void F(string value) { target = value ?? ""; }
 		/// <summary>The firewall was found by proxy auto-detection.</summary>

@@ -147,7 +147,7 @@ namespace CloudStorage
 
 		public async Task ExecuteRequestAsync(IAuthMethod request)
 		{
-			this.D(request);
+			((FormUploader)this).r(request);
 			if (request != null)
 			{
 				((FormUploader)this).j = "";

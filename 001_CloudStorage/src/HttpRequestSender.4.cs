@@ -78,7 +78,7 @@ isDefaultPort = fqh == 443;
 if (includeRequestLine)
     {
 header.uz(String.Concat(httpMethod, " "));
-bool bypassProxy = ProxyData.C(ek(), foy, fqh, fox);
+bool bypassProxy = ProxyData.C(base.ek(), foy, fqh, fox);
 if (fqv.D().Length > 0 && fqv.v(StringUtil2.my(fox, el)) != 3 && !bypassProxy)
     {
 header.uz(String.Concat(fox, "://", foy));

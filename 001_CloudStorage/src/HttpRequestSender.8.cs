@@ -88,7 +88,7 @@ namespace CloudStorage
 			if (fpe.Length != 0)
 			{
 				bool isRedirect;
-				switch (j)
+				switch (maxRedirects)
 				{
 					case 1:
 						isRedirect = true;
@@ -99,7 +99,7 @@ namespace CloudStorage
 						int[] ports = new int[] { fqh };
 						string[] paths = new string[] { foz };
 						string[] schemes = new string[] { fpf };
-						string[] queries = new string[] { l };
+						string[] queries = new string[] { acceptHeader };
 						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
 						isRedirect = StringUtil2.my(fox, originalHosts[0]);
 						break;
@@ -140,7 +140,7 @@ namespace CloudStorage
 				}
 				// With no location, a 3xx status other than 304 or 305 on GET, POST or HEAD is
 				// reported as error 151.
-				if (j != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
+				if (maxRedirects != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
 				{
 					D(null);
 					D(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
@@ -335,7 +335,7 @@ namespace CloudStorage
 
 		internal async Task BuildAuthorizationAsync(bool trace)
 		{
-			if (!f)
+			if (!calculateAuthorization)
 			{
 				return;
 			}
@@ -351,20 +351,20 @@ namespace CloudStorage
 			{
 				case 0:
 					fpg = "";
-					if (fpf.Length != 0 || l.Length != 0)
+					if (fpf.Length != 0 || acceptHeader.Length != 0)
 					{
 						if (trace) pp("AuthScheme: Basic", "Info");
-						fpg = "Basic " + StringUtil2.q(1, fpf + ":" + l);
+						fpg = "Basic " + StringUtil2.q(1, fpf + ":" + acceptHeader);
 					}
 					break;
 				case 1:
 					fpg = "";
 					// Digest needs a user name or password, plus either a server challenge (fpu)
 					// or fqc.
-					if ((fpf.Length != 0 || l.Length != 0) && (fpu.Length > 0 || fqc))
+					if ((fpf.Length != 0 || acceptHeader.Length != 0) && (fpu.Length > 0 || fqc))
 					{
 						if (trace) pp("AuthScheme: Digest", "Info");
-						fqd.K(fpf, l);
+						fqd.K(fpf, acceptHeader);
 						fqd.g(fqo, eh(), eS());
 						fpg = fqd.C();
 					}
@@ -375,7 +375,7 @@ namespace CloudStorage
 					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
 					{
 						if (trace) pp("AuthScheme: NTLM", "Info");
-						fpg = fpw + " " + D(fpw, fpf, l, foy, fpx);
+						fpg = fpw + " " + D(fpw, fpf, acceptHeader, foy, fpx);
 						if (trace) pp(((ChatSession)this).S(), "Info");
 					}
 					break;
@@ -389,11 +389,11 @@ namespace CloudStorage
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
 						if (frk || !StringUtil2.VH(frl.S()))
 						{
-							// Password l is passed to frl only when frl has neither an S value nor
+							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
 							// an e value.
 							if (StringUtil2.VH(frl.S()) && StringUtil2.VH(frl.e()))
 							{
-								frl.C(l);
+								frl.C(acceptHeader);
 							}
 							frl.x(spn);
 							frl.p(fpf);
@@ -411,7 +411,7 @@ namespace CloudStorage
 						}
 						else
 						{
-							fpg = D("Negotiate", fpf, l, spn, fpx);
+							fpg = D("Negotiate", fpf, acceptHeader, spn, fpx);
 							if (trace) pp(((ChatSession)this).S(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is

@@ -34,7 +34,7 @@ namespace CloudStorage
 			{
 				if (v.a())
 				{
-					 return this.eJ().ToString();
+					 return this.fos.ToString();
 				}
 				this.iL(v.T());
 				return "";
@@ -699,9 +699,9 @@ namespace CloudStorage
 			{
 				if (v.a())
 				{
-					 return this.f.ToString();
+					 return this.calculateAuthorization.ToString();
 				}
-				this.f = v.T();
+				this.calculateAuthorization = v.T();
 				return "";
 			}
 			else if (v.H("InBufferSize"))

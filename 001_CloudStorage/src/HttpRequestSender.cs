@@ -318,7 +318,7 @@ namespace CloudStorage {
 		}
 		public virtual void PrepareRequest(IAuthMethod source)
 		{
-			D(source);
+			((FormUploader)this).r(source);
 			// base.j is cleared only when a source is given.
 			if (source != null) base.j = "";
 		}

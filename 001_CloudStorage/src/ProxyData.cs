@@ -6,7 +6,7 @@ namespace CloudStorage {
 	/// (0 Basic, 1 Digest, 2 Proprietary, 3 None, 4 NTLM, 5 Negotiate) and SSL mode (0 automatic, 1 always,
 	/// 2 never, 3 tunnel); k holds a ready Proxy-Authorization value.
 	/// </summary>
-	internal sealed class ProxyData {
+	internal sealed partial class ProxyData {
 		private static readonly string[] SchemeNames = { "Basic", "Digest", "Proprietary", "None", "NTLM", "Negotiate" };
 		private string server = "";
 		private int port = 80;

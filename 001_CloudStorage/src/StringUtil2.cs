@@ -8,7 +8,7 @@ namespace CloudStorage {
 	/// The async family's static text/byte helpers: copies, splits, charsets, hex/base64/PEM, and the codec
 	/// formats by number (1 base64, 3 URL percent, 6 MD5, 7 SHA-1, 8 hex, 14 base64url, 15 SHA-256).
 	/// </summary>
-	internal static class StringUtil2 {
+	internal static partial class StringUtil2 {
 		// ---- byte copies ----
 		public static byte[] U(byte[] data, int offset, int count) {
 			if (data == null) return new byte[0];

@@ -12,8 +12,8 @@ namespace CloudStorage {
 
 		public void Append(string text) { sb.Append(text); }
 		public void Append(char c) { sb.Append(c); }
-		public void uz(string text) { sb.Append(text); }
-		public void uz(char c) { sb.Append(c); }
+		public TextBuilder uz(string text) { sb.Append(text); return this; }
+		public TextBuilder uz(char c) { sb.Append(c); return this; }
 		/// <summary>Inserts chars at index.</summary>
 		public void W(int index, char[] chars) { sb.Insert(index, chars); }
 		public void SetLength(int length) { sb.Length = length; }

@@ -5,7 +5,7 @@ using System.IO.Compression;
 
 namespace CloudStorage
 {
-    internal sealed class ContentDecoder
+    internal sealed partial class ContentDecoder
     {
         public void Reset()
         {

@@ -1,0 +1,489 @@
+using System;
+using System.IO;
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	/// <summary>
+	/// The half of HttpRequestSender that its files call but do not hold. Most names are a second name of a
+	/// field or method the readable half holds (the status line is Cookies and fpn, the response framing is
+	/// ResponseSize and fok ...): they read and write the same state. The rest is the state that only the
+	/// short names reach: request headers, the body sink, the transfer counters and the config flags.
+	/// </summary>
+	internal partial class HttpRequestSender {
+		/// <summary>Progress of one direction (0 upload, 1 download): the total size, and the percentage done.</summary>
+		internal sealed class TransferCounter {
+			public long J;
+			public long TotalBytes { get { return J; } set { J = value; } }
+			/// <summary>Percent of J that done is (0 when the total is not known).</summary>
+			public int C(long done) { return J <= 0 ? 0 : (int)Math.Min(100L, done * 100L / J); }
+		}
+
+		// State that only the short names reach.
+		private int ggt;
+		/// <summary>Response phase: 0 status line, 1 headers, 2 body, 3 body read, 4 response complete.</summary>
+		private int foj;
+		private string fph = "";
+		private string fpj = "";
+		private string fpk = "";
+		private string fpl = "";
+		private string fpm = "";
+		private string h = "";
+		private string eI = "";
+		private string frm = "";
+		private byte[] fqk = new byte[0];
+		private bool fov;
+		private bool frb;
+		private int frc = 20;
+		private bool fri = true;
+		private bool frj;
+		private bool frk;
+		private bool fpq;
+		private bool m;
+		private bool A;
+		private bool L;
+		private bool calculateAuthorization = true;
+		private bool fpr;
+		private int fpt;
+		private int fol;
+		private int fro;
+		private byte[] fqu = new byte[2];
+		private bool frg;
+		private bool uploadStreaming;
+		private IAuthMethod ggq;
+		private IAuthMethod ggs;
+		private long ggu;
+		private readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
+		private IAuthMethod responseTarget;
+		private string authorizationString = "";
+
+		// Second names of the readable half's fields.
+		private int foi { get { return requestCount; } set { requestCount = value; } }
+		private int fok { get { return ResponseSize; } set { ResponseSize = value; } }
+		private long fom { get { return contentLength; } set { contentLength = value; } }
+		private long fon { get { return totalBytes; } set { totalBytes = value; } }
+		private long Q { get { return byteCounter; } set { byteCounter = value; } }
+		private bool foo { get { return keepAlive; } set { keepAlive = value; } }
+		private bool fop { get { return uploadStreaming; } }
+		private bool foq { get { return allowCompression; } set { allowCompression = value; } }
+		private bool fos { get { return isChunked; } set { isChunked = value; } }
+		private bool fot { get { return encodeHostName; } set { encodeHostName = value; } }
+		private bool fou { get { return trackProgress; } set { trackProgress = value; } }
+		private bool fpc { get { return isSending; } set { isSending = value; } }
+		private bool fpd { get { return isChunkedEncoding; } set { isChunkedEncoding = value; } }
+		private string fpe { get { return redirectLocation; } set { redirectLocation = value; } }
+		private string fpf { get { return referer; } set { referer = value; } }
+		private string fpg { get { return authorization; } set { authorization = value; } }
+		private string fpi { get { return acceptEncoding; } set { acceptEncoding = value ?? ""; } }
+		private string fpn { get { return Cookies; } set { Cookies = value; } }
+		private string fpo { get { return httpVersion; } }
+		private string fpp { get { return accept; } }
+		private bool fps { get { return isResuming; } set { isResuming = value; } }
+		private string fpu { get { return boundary; } set { boundary = value; } }
+		private string fpv { get { return proxyAuthenticate; } set { proxyAuthenticate = value; } }
+		private string fpw { get { return authScheme; } }
+		private string fpx { get { return certificatePassword; } }
+		private bool fpy { get { return isProxyRequest; } set { isProxyRequest = value; } }
+		private bool fpz { get { return bodyExpected; } set { bodyExpected = value; } }
+		private bool fqa { get { return cookiesDisabled; } set { cookiesDisabled = value; } }
+		private bool fqb { get { return keepConnection; } set { keepConnection = value; } }
+		private bool fqc { get { return keepDigestState; } set { keepDigestState = value; } }
+		private DigestAuth fqd { get { return digestAuth; } }
+		private Http2ClientSession fqf { get { return connectionPool; } }
+		private Http3Connection fqg { get { return http3Session; } }
+		private int fqh { get { return port; } }
+		private string fql { get { return contentType2; } }
+		private string fqn { get { return requestMethod; } }
+		private string fqo { get { return cacheKey; } set { cacheKey = value; } }
+		private long fqp { get { return contentLength2; } set { contentLength2 = value < 0 ? 0 : value; } }
+		private ObjectList2 fqr { get { return cookieJar; } }
+		private ByteBuffer3 fqs { get { return encodedBody; } }
+		private ByteBuffer3 fqt { get { return outputBuffer; } }
+		private ProxyData fqv { get { return ProxySettings; } }
+		private int fqx { get { return cookieIndex; } set { cookieIndex = value; } }
+		private int fqy { get { return lastCookieIndex; } set { lastCookieIndex = value; } }
+		private ObjectList2 fqz { get { return ExtraHeaders; } }
+		private ContentDecoder fra { get { return chunkReader; } }
+		private int frd { get { return chunkSize; } set { chunkSize = value; } }
+		private bool frf { get { return allowSameUrl; } set { allowSameUrl = value; } }
+		private bool frh { get { return isHeadRequest; } set { isHeadRequest = value; } }
+		private ConnectionPool frl { get { return connectionPool2; } }
+		private int frn { get { return connectionCount; } }
+		private string fow { get { return proxyUrl; } }
+		private string fox { get { return host; } }
+		private string foy { get { return serverHost; } }
+		private string foz { get { return referrer; } }
+		private string el { get { return HttpsScheme; } }
+		private string eM { get { return cookieHeader; } set { cookieHeader = value ?? ""; } }
+		private string ev { get { return lastResponseLine; } set { lastResponseLine = value; } }
+		private string w { get { return rangeHeader; } }
+		private byte[] c { get { return RequestBody; } set { RequestBody = value; } }
+		private new string X { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private bool B { get { return closeAfterRequest; } set { closeAfterRequest = value; } }
+		private bool pd { get { return sendProxyInfo; } set { sendProxyInfo = value; } }
+		private int ggw { get { return defaultPort; } set { defaultPort = value; } }
+
+		// The readable names of the platform (HttpWebRequest) path in HttpRequestSender.5.cs.
+		private const int TimeoutScale = 1000;
+		private string UrlScheme { get { return host; } }
+		private string UrlHost { get { return serverHost; } }
+		private int UrlPort { get { return port; } }
+		private string UrlPath { get { return referrer; } }
+		private int AuthScheme { get { return ggt; } }
+		private string AuthorizationValue { get { return authorization; } }
+		private string UserName { get { return StripDomain(referer); } }
+		private string Password { get { return acceptHeader; } }
+		/// <summary>The domain of a "DOMAIN\user" user name.</summary>
+		private string Domain { get { int slash = referer.IndexOf('\\'); return slash < 0 ? "" : referer.Substring(0, slash); } }
+		private int FollowRedirects { get { return maxRedirects; } }
+		private bool UseChunkedTransfer { get { return isChunked; } }
+		private bool UseKeepAlive { get { return keepAlive; } }
+		private bool UsePreAuthentication { get { return isProxyRequest; } }
+		private bool AllowCompression { get { return allowCompression; } }
+		private string RequestContentType { get { return contentType2; } }
+		private byte[] RequestHeaderBytes { get { return RequestBody; } set { RequestBody = value; } }
+		private FirewallData Firewall { get { if (bgs == null) bgs = new FirewallData(); return bgs; } }
+		private ContentDecoder PostDataCompression { get { return chunkReader; } }
+		private IAuthMethod UploadStream { get { return ggq; } }
+		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).X; } }
+		private string AttachedFile { get { return base.k; } }
+		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
+		private TransferCounter[] TransferStats { get { return ggv; } }
+		private byte[] PostData { get { return fqk; } }
+		private ByteBuffer3 UploadSink { get { return RequestStream; } }
+		private bool FireEmptyTransfers { get { return trackProgress; } }
+		private string StatusLine { get { return Cookies; } set { Cookies = value; } }
+		private ByteBuffer3 ResponseHeaderBuffer { get { return encodedBody; } }
+		private TextDecoder ResponseCharset { get { return awn; } }
+		private ByteBuffer3 ResponseSink { get { return outputBuffer; } }
+		private int ResponseMode { get { return fol; } set { fol = value; } }
+		private string ResponseFile { get { return base.j; } }
+		private long BytesDownloaded { get { return totalBytes; } set { totalBytes = value; } }
+		private long TotalBytesReceived { get { return byteCounter; } set { byteCounter = value; } }
+		private long ContentLimit { get { return contentLength2; } }
+		private string RequestHttpVersion { get { return httpVersion; } }
+		private string ActiveHttpVersion { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private bool UsePlatformHttpClient { get { return fpq; } }
+
+		private static string StripDomain(string user) {
+			int slash = user.IndexOf('\\');
+			return slash < 0 ? user : user.Substring(slash + 1);
+		}
+
+		// Second names of the readable half's methods.
+		private string ew() { return GetRequestUrl(); }
+		private string LM(string statusLine) { return ParseStatusCode(statusLine); }
+		private string LO(string statusLine) { return ParseStatusMessage(statusLine); }
+		private void K(string name, string value) { ProcessHeader(name, value); }
+		private void K(string url, string[] hostResult, string[] serverHostResult, string[] pathResult, string[] refererResult, string[] acceptResult, int[] portResult, bool redirect) {
+			ApplyRedirect(url, hostResult, serverHostResult, pathResult, refererResult, acceptResult, portResult, redirect);
+		}
+		private void pC(string name, string value) { AddHeader(name, value); }
+		private long S(string text, int radix) { return ParseNumber(text, radix); }
+		private Task r() { return RequestNextChunk(); }
+		private void Lq(string method) { BeginRequest(method); }
+		private string dL(string text) { return MaskSensitiveHeaders(text, eI); }
+		private new string C(string text, string patterns) { return MaskSensitiveHeaders(text, patterns); }
+		private void R(string version, int code, string reason) { WriteLog(version, code, reason); }
+		private void OnStatus(string version, int code, string reason) { WriteLog(version, code, reason); }
+		private string tQ() { return GetHttpVersion(); }
+		private void ia(string version) { SetHttpVersion(version); }
+		private void Lg(TextBuilder headers) { OnRequestHeaders(headers); }
+		private Task<string> LE(string method) { return p(method); }
+		private Task<string> BuildHeadersAsync(string method, bool includeRequestLine) { return p(method, includeRequestLine); }
+		private Task<byte[]> BuildHeaderBytesAsync(string method) { return Ln(method); }
+		private Task<byte[]> DownloadBytesAsync(string method) { return Ln(method); }
+		private Task<ObjectList2> Lr(string method) { return I(method); }
+		private bool LK(bool[] closeConnection) { return HandleAuthChallenge(closeConnection); }
+		private Task LC(int method) { return ExecuteRequestAsync(method); }
+		private Task iq(bool trace) { return BuildAuthorizationAsync(trace); }
+		private Task iz(bool trace) { return BuildAuthorizationAsync(trace); }
+		private Task La(Exception pendingError) { return ReceiveResponseAsync(pendingError); }
+		private Task HandleErrorAsync(Exception pendingError) { return ReceiveResponseAsync(pendingError); }
+		private Task D(IAuthMethod stream, string name, bool dispose) { return WriteChunkedBodyAsync(stream, name, dispose); }
+		private Task W(IAuthMethod stream, string name, bool dispose) { return WriteStreamBodyAsync(stream, name, dispose); }
+		private Task<IAuthMethod> et() { return CompressPostDataAsync(); }
+		private Task<int> eQ() { return GetResponseLengthAsync(); }
+		private Task V(byte[] data, bool isLine) { return ProcessReceivedData(data, isLine); }
+		private Task i(int direction, long bytes, byte[] data) { return NotifyTransferAsync(direction, bytes, data); }
+		private Task FireTransferAsync(int direction, long bytes, byte[] data) { return NotifyTransferAsync(direction, bytes, data); }
+		private Task FireTransferChunkAsync(int direction, long bytes, byte[] buffer, int offset, int count) {
+			return NotifyTransferAsync(direction, bytes, StringUtil2.Copy(buffer, offset, count));
+		}
+		private Task WriteChunkAsync(int count, byte[] buffer) { return NotifyTransferAsync(1, byteCounter, buffer); }
+		private void t(string location, bool[] accept) { NotifyRedirect(location, accept); }
+		private void g(string url, bool redirect) { SetUrlInternal(url, redirect); }
+		private int ef() { return GetAuthScheme(); }
+		private string eh() { return GetReferrer(); }
+		private byte[] eS() { return GetResponseBody(); }
+		private string ek() { return GetContentType(); }
+		private Cookie iK(int index) { return GetCookie(index); }
+		private void ig(int scheme) { SetAuthScheme(scheme); }
+		private void GB(string value) { SetAuthorization(value); }
+		private string dy() { return GetAuthorization(); }
+		private string er() { return GetUserAgent(); }
+		private void id(string value) { SetUserAgent(value); }
+		private bool AQ() { return GetKeepAlive(); }
+		private void AA(bool value) { SetKeepAlive(value); }
+		private int tX() { return GetMaxRedirects(); }
+		private void iS(int value) { SetMaxRedirects(value); }
+		private int y() { return GetLogLevel(); }
+		private void y(int level) { SetLogLevel(level); }
+		private string te() { return GetStatusLine(); }
+		private string tL() { return GetEncodedBody(); }
+		private byte[] tb() { return GetRawBody(); }
+		private string em() { return GetCookieHeader(); }
+		private void Lz(bool enabled) { EnableCookies(enabled); }
+		private void iT(string message) { LogInfo(message); }
+		private void pp(string message, string category) { LogVerbose(message, category); }
+		private void pJ(string message, string category) { LogAt(3, message, category); }
+		private void LogDetail(string message, string category) { LogAt(3, message, category); }
+		private void ConfigureRequest(System.Net.HttpWebRequest request) { ConfigureCertCallback(request); }
+		private void CheckRequestState(System.Net.HttpWebRequest request) { AbortIfRequested(request); }
+		private void OnRequestCallback(IAsyncResult result) { OnAsyncComplete(result); }
+		private Task YieldAsync() { return DelayAsync(); }
+		private void OnHeader(string name, string value) { ProcessHeader(name, value); }
+		private Task SendInternalRequestAsync(string method, bool hasBody) { return SendHttp3Async(method, hasBody); }
+		private Task SendSocketRequestAsync(string method, bool hasBody) { return W(method, hasBody); }
+
+		// Simple settings that only the short names reach.
+		private bool eY() { return allowCompression; }
+		private void iP(bool value) { allowCompression = value; }
+		private void iL(bool value) { isChunked = value; }
+		private bool tt() { return fpq; }
+		private void iM(bool value) { fpq = value; }
+		private bool ea() { return allowPersistence; }
+		private void iE(bool value) { allowPersistence = value; }
+		private string eZ() { return h; }
+		private void iV(string value) { h = value ?? ""; }
+		private string tC() { return fpm; }
+		private void ih(string value) { fpm = value ?? ""; }
+		private string M() { return base.j; }
+		private void Jm(bool secure) { isSecure = secure; }
+		private string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
+		private void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
+		private void @or(bool streaming) { uploadStreaming = streaming; }
+		private bool PreservesResponse() { return isResuming; }
+		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
+		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
+		private void G() { ResetCounters(); }
+		private void to() { outputBuffer.x(); }
+		private void ResetResponseState() { FlushBuffer(); }
+		private void SetResponseText(string text) {
+			outputBuffer.x();
+			if (!string.IsNullOrEmpty(text)) outputBuffer.J(awn.o(text));
+		}
+
+		/// <summary>The security protocol bits of the SSLEnabledProtocols setting (0: the platform's own choice).</summary>
+		private int GetSecurityProtocols() {
+			try {
+				return int.Parse(((CharsetHolder)this).J("SSLEnabledProtocols").GetAwaiter().GetResult().Trim());
+			} catch (Exception) {
+				return 0;
+			}
+		}
+
+		/// <summary>An error of the response phase goes to the Error event.</summary>
+		private void N(ApiException error) {
+			if (error != null) FireError(error.U(), error.Y());
+		}
+		private void RecordError(ApiException error) { N(error); }
+		private void OnParseError(ApiException error) { D(error); }
+
+		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
+		private bool Y() {
+			return fqk.Length > 0 || ggq != null || !StringUtil2.VH(base.k);
+		}
+
+		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
+		private long D() {
+			if (ggq != null) return ggq.uB();
+			if (!StringUtil2.VH(base.k)) {
+				try {
+					return new System.IO.FileInfo(base.k).Length;
+				} catch (IOException) {
+					return 0;
+				}
+			}
+			return 0;
+		}
+
+		/// <summary>Runs a component action: 6 GET, 1 DELETE, 3 PUT, 2 HEAD, 5 OPTIONS, 4 POST.</summary>
+		private Task HandleRedirectAsync(int action) {
+			switch (action) {
+				case 6: return ResetStateAsync(1);
+				case 1: return ResetStateAsync(6);
+				case 3: return ResetStateAsync(5);
+				case 2: return ResetStateAsync(3);
+				case 4: return ResetStateAsync(2);
+				default:
+					// OPTIONS is a GET under the custom method name.
+					requestMethod = "OPTIONS";
+					return RunCustomAsync();
+			}
+		}
+
+		private async Task RunCustomAsync() {
+			try {
+				await ResetStateAsync(1);
+			} finally {
+				requestMethod = "";
+			}
+		}
+
+		/// <summary>Method 0: drops the connection.</summary>
+		private Task u() { return DisconnectAsync(); }
+
+		/// <summary>Method 4: clears the target and the challenge state.</summary>
+		private void Z() { ResetState2(); }
+
+		private Task CloseConnectionAsync(bool force) { return f(force, false); }
+
+		/// <summary>Sends one request: HTTP/3 through the QUIC session, HTTP/2 through the HTTP/2 session, else HTTP/1.x.</summary>
+		private Task e(string method, bool hasBody) {
+			X = httpVersion;
+			if (httpVersion.Equals("3.0")) return SendHttp3Async(method, hasBody);
+			if (httpVersion.Equals("2.0")) return SendHttp2Async(method, hasBody);
+			return W(method, hasBody);
+		}
+
+		/// <summary>The HTTP/1.x request (SendRequestState).</summary>
+		private Task W(string method, bool hasBody) {
+			SendRequestState machine = new SendRequestState();
+			machine.Owner = this;
+			machine.Method = method;
+			machine.HasBody = hasBody;
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		/// <summary>The HTTP/3 request (ReadBodyState).</summary>
+		private Task SendHttp3Async(string method, bool hasBody) {
+			ReadBodyState machine = new ReadBodyState();
+			machine.Owner = this;
+			machine.Url = method;
+			machine.HasBody = hasBody;
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		/// <summary>The HTTP/2 request (ConnectState).</summary>
+		private Task SendHttp2Async(string method, bool hasBody) {
+			ConnectState machine = new ConnectState();
+			machine.owner = this;
+			machine.requestUrl = method;
+			machine.hasBody = hasBody;
+			machine.builder = AsyncTaskMethodBuilder.Create();
+			machine.state = -1;
+			machine.builder.Start(ref machine);
+			return machine.builder.Task;
+		}
+
+		/// <summary>Connects (HTTP/3: the QUIC session) or prepares the authorization (VersionDispatchState).</summary>
+		public Task SendHeadersAsync(bool useAlternate) {
+			VersionDispatchState machine = new VersionDispatchState();
+			machine.owner = this;
+			machine.useAlternate = useAlternate;
+			machine.builder = AsyncTaskMethodBuilder.Create();
+			machine.state = -1;
+			machine.builder.Start(ref machine);
+			return machine.builder.Task;
+		}
+
+		/// <summary>The request through the platform client.</summary>
+		private Task q(string method, bool hasBody) { return SendPlatformRequestAsync(method, hasBody); }
+
+		/// <summary>The response body's target: the local file (j), created or appended to.</summary>
+		private IAuthMethod eC() {
+			string path = base.j;
+			try {
+				FileStream file = new FileStream(path, isResuming ? FileMode.Append : FileMode.Create, FileAccess.Write);
+				return new StreamAdapter(file);
+			} catch (IOException error) {
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+			} catch (UnauthorizedAccessException error) {
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+			}
+		}
+		private IAuthMethod CreateResponseTarget() { return eC(); }
+		private void OpenResponseTarget(IAuthMethod target) { ((FormUploader)this).r(target); }
+
+		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
+		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
+			IAuthMethod target = responseTarget;
+			if (target == null || count <= 0) return;
+			try {
+				await target.WriteAsync(buffer, offset, count);
+				if (extra != null && extra.Length > 0) await target.WriteAsync(extra, 0, extra.Length);
+			} catch (IOException error) {
+				throw new ApiException(error, 151, "Cannot write response data: " + ApiException.b(error));
+			}
+		}
+		private Task ProcessResponseDataAsync(byte[] buffer, int offset, int count, byte[] extra) { return J(buffer, offset, count, extra); }
+
+		/// <summary>Ends the response: closes the target stream that r() set.</summary>
+		private void a() {
+			IAuthMethod target = responseTarget;
+			responseTarget = null;
+			if (target != null) {
+				try {
+					target.Close();
+				} catch (IOException) {
+				}
+			}
+		}
+		private void g() { a(); }
+		private void CleanupResponse() { a(); }
+		private async Task OnTransferCompleteAsync(ApiException error) {
+			a();
+			if (error != null) D(error);
+		}
+		private async Task OnRequestStreamAsync(ApiException error) {
+			if (error != null) D(error);
+		}
+
+		/// <summary>The upload stream (in place of AttachedFile).</summary>
+		private async Task l(IAuthMethod source) { ggq = source; }
+
+		/// <summary>Prepares a request: the counters, the authorization and the connection target (SendHeadersAsync).</summary>
+		private Task T(string method) { return SendHeadersAsync(method); }
+
+		/// <summary>SpnegoSecurityData = kerberos: the internal Kerberos client makes the Negotiate token.</summary>
+		private async Task<string> tS() {
+			frk = true;
+			return "";
+		}
+
+		/// <summary>SpnegoSecurityData: the SPNEGO token of the last Negotiate authorization, base64.</summary>
+		private new async Task<string> tV() {
+			string token = authorization.StartsWith("Negotiate ", StringComparison.OrdinalIgnoreCase) ? authorization.Substring(10) : "";
+			if (token.Length == 0) return "";
+			return Convert.ToBase64String(BuildSpnegoToken(Convert.FromBase64String(token)));
+		}
+
+		/// <summary>True when the SSLProvider setting names the internal (managed) TLS.</summary>
+		private bool UsesInternalSecurityApi() {
+			try {
+				return ((CharsetHolder)this).J("SSLProvider").GetAwaiter().GetResult().Trim() == "1";
+			} catch (Exception) {
+				return false;
+			}
+		}
+
+		/// <summary>The stream that the response body goes to (FormUploader.r).</summary>
+		internal void SetResponseTarget(IAuthMethod target) {
+			a();
+			responseTarget = target;
+		}
+	}
+
+	/// <summary>The response phases that the HTTP/2 request waits for.</summary>
+	internal static class ug {
+		/// <summary>The response is complete.</summary>
+		public const int gbr = 4;
+	}
+}
