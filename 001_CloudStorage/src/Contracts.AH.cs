@@ -9,9 +9,9 @@ namespace CloudStorage {
 	internal abstract class FormUploader : ChatSession {
 		/// <summary>The Range header value of the next request.</summary>
 		protected internal TextBuffer2 RangeHeader = new TextBuffer2();
-		/// <summary>Post data of the request.</summary>
+		/// <summary>LocalFile: the file that the response body is written to.</summary>
 		protected internal string j = "";
-		/// <summary>Local file to upload as the request body.</summary>
+		/// <summary>AttachedFile: the local file sent as the request body.</summary>
 		protected internal string k = "";
 
 		protected FormUploader(object owner, object parent) : base(owner, parent) {
@@ -20,26 +20,62 @@ namespace CloudStorage {
 		/// <summary>Normalizes a request method name.</summary>
 		public static string M(string method) { return method == null ? "" : method.Trim().ToUpperInvariant(); }
 
-		/// <summary>True when the request has a body (post data or upload file).</summary>
-		public bool n() { return j.Length > 0 || k.Length > 0; }
-		public void a(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void r(object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		/// <summary>Sets the target of the request.</summary>
-		public void U(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>True when the response body goes to a file or stream rather than to memory.</summary>
+		public bool n() { return j.Length > 0 || ResponseTarget != null; }
+		/// <summary>LocalFile: the file that the response body is written to.</summary>
+		public void a(object value) { j = value == null ? "" : value.ToString(); }
+		/// <summary>The stream that the response body is written to (a caller's stream, or the LocalFile opened for it).</summary>
+		public void r(object value) { ResponseTarget = value as IAuthMethod; }
+		protected internal IAuthMethod ResponseTarget;
+		/// <summary>AttachedFile: the local file sent as the request body.</summary>
+		public void U(string value) { k = value ?? ""; }
 		/// <summary>Sends text on the connection.</summary>
-		public Task p(string text, int mode) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task p(string text, int mode) { throw new NotImplementedException(); } // body: part AH (issue 17), with part AB's send
 
-		public virtual Task ExecuteBaseAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ExecuteBaseRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task d() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task FireDoProgress(int streamId, string text) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void FireStartTransfer(int direction) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void FireEndTransfer(int direction) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void FireLog(int level, string message, string logType) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void NotifyStatus(string httpVersion, int statusCode, string description) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void NotifySetCookie(string name, string value, string expires, string domain, string path, bool secure) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		internal virtual void ResetCounters() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void ResetState() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>The component's Reset action: back to the defaults.</summary>
+		public virtual Task ExecuteBaseAsync() {
+			ResetState();
+			return Task.FromResult(0);
+		}
+		/// <summary>The last level of the transfer clients' config chain: the HTTP settings (G) and below.</summary>
+		protected internal virtual Task<string> ExecuteBaseRequestAsync(CommandRequest request) { return G(request); }
+		/// <summary>Interrupt: stops the running request and closes the connection.</summary>
+		public virtual Task d() {
+			Interrupt();
+			return CloseAsync();
+		}
+		public virtual Task FireDoProgress(int streamId, string text) {
+			FireLog(2, text, "Progress");
+			return Task.FromResult(0);
+		}
+		public virtual void FireStartTransfer(int direction) {
+			ICertificateHolder events = owner as ICertificateHolder;
+			if (events != null) events.FireStartTransfer(direction);
+		}
+		public virtual void FireEndTransfer(int direction) {
+			ICertificateHolder events = owner as ICertificateHolder;
+			if (events != null) events.FireEndTransfer(direction);
+		}
+		public virtual void FireLog(int level, string message, string logType) {
+			ICertificateHolder events = owner as ICertificateHolder;
+			if (events != null) events.FireLog(level, message, logType);
+		}
+		/// <summary>The status line of a response (logged unless a subclass raises it as an event).</summary>
+		public virtual void NotifyStatus(string httpVersion, int statusCode, string description) {
+			FireLog(1, "HTTP/" + httpVersion + " " + statusCode + " " + description, "Status");
+		}
+		public virtual void NotifySetCookie(string name, string value, string expires, string domain, string path, bool secure) {
+			FireLog(2, "Set-Cookie: " + name + "=" + value + "; expires=" + expires + "; domain=" + domain + "; path=" + path + (secure ? "; secure" : ""), "Info");
+		}
+		/// <summary>A new request starts: an error kept from the last one is dropped.</summary>
+		internal virtual void ResetCounters() { D(null); }
+		/// <summary>Clears the request's files, range and response target.</summary>
+		public virtual void ResetState() {
+			j = "";
+			k = "";
+			RangeHeader.S("");
+			ResponseTarget = null;
+		}
 	}
 
 	/// <summary>Receives the transfer events of an async client (the public component or an event sink).</summary>

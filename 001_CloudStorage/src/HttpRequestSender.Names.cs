@@ -54,7 +54,7 @@ namespace CloudStorage {
 		private IAuthMethod ggs;
 		private long ggu;
 		private readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
-		private IAuthMethod responseTarget;
+		private IAuthMethod ownedTarget;
 		private string authorizationString = "";
 
 		// Second names of the readable half's fields.
@@ -245,6 +245,8 @@ namespace CloudStorage {
 		private void OnHeader(string name, string value) { ProcessHeader(name, value); }
 		private Task SendInternalRequestAsync(string method, bool hasBody) { return SendHttp3Async(method, hasBody); }
 		private Task SendSocketRequestAsync(string method, bool hasBody) { return W(method, hasBody); }
+		/// <summary>The config names below the HTTP ones: the TCP client's.</summary>
+		private Task<string> qL(CommandRequest request) { return base.G(request); }
 
 		// Simple settings that only the short names reach.
 		private bool eY() { return allowCompression; }
@@ -402,7 +404,8 @@ namespace CloudStorage {
 			string path = base.j;
 			try {
 				FileStream file = new FileStream(path, isResuming ? FileMode.Append : FileMode.Create, FileAccess.Write);
-				return new StreamAdapter(file);
+				ownedTarget = new StreamAdapter(file);
+				return ownedTarget;
 			} catch (IOException error) {
 				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
 			} catch (UnauthorizedAccessException error) {
@@ -414,7 +417,7 @@ namespace CloudStorage {
 
 		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
 		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
-			IAuthMethod target = responseTarget;
+			IAuthMethod target = ResponseTarget;
 			if (target == null || count <= 0) return;
 			try {
 				await target.WriteAsync(buffer, offset, count);
@@ -425,11 +428,12 @@ namespace CloudStorage {
 		}
 		private Task ProcessResponseDataAsync(byte[] buffer, int offset, int count, byte[] extra) { return J(buffer, offset, count, extra); }
 
-		/// <summary>Ends the response: closes the target stream that r() set.</summary>
+		/// <summary>Ends the response: closes the LocalFile opened for it (a caller's stream stays open).</summary>
 		private void a() {
-			IAuthMethod target = responseTarget;
-			responseTarget = null;
+			IAuthMethod target = ownedTarget;
+			ownedTarget = null;
 			if (target != null) {
+				if (ResponseTarget == target) ResponseTarget = null;
 				try {
 					target.Close();
 				} catch (IOException) {
@@ -474,11 +478,6 @@ namespace CloudStorage {
 			}
 		}
 
-		/// <summary>The stream that the response body goes to (FormUploader.r).</summary>
-		internal void SetResponseTarget(IAuthMethod target) {
-			a();
-			responseTarget = target;
-		}
 	}
 
 	/// <summary>The response phases that the HTTP/2 request waits for.</summary>
