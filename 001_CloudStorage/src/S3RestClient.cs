@@ -256,7 +256,7 @@ namespace CloudStorage {
 			return new ApiException(r.Status, message);
 		}
 
-		private static string Text(XmlNode node, string name) { XmlNode n = node[name]; return n == null ? "" : n.InnerText; }
+		private static string Text(System.Xml.XmlNode node, string name) { System.Xml.XmlNode n = node[name]; return n == null ? "" : n.InnerText; }
 
 		// ---- buckets ----
 		private void RequireBucket() { if (bucket == "") throw new ApiException(102, "Bucket must be set."); }
