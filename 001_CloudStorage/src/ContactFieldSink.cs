@@ -10,7 +10,7 @@ namespace CloudStorage
 	/// buffers.
 	/// </summary>
 	[ComVisible(false)]
-	internal sealed class ContactFieldSink : System.ICloneable {
+	internal sealed partial class ContactFieldSink : System.ICloneable {
 		public ContactFieldSink() {
 			// Reset clears all six buffers, so a new sink starts the same as a reset one.
 			this.Reset();

@@ -10,7 +10,7 @@ namespace CloudStorage
 	/// TextBuffer2 objects with its source.
 	/// </summary>
 	[ComVisible(false)]
-	internal sealed class ItemDetailWriter : System.ICloneable {
+	internal sealed partial class ItemDetailWriter : System.ICloneable {
 		public ItemDetailWriter() {
 			// Field initializers run before this body, so the buffers exist when Reset clears
 			// them, and a new instance matches a reset one.

@@ -140,7 +140,7 @@ namespace CloudStorage {
 
 		private async Task AddItemAsync(string itemId)
 		{
-			ItemData item = new ItemData();
+			ItemDetailWriter item = new ItemDetailWriter();
 			await J(itemId, item);
 			est.Add(item);
 			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
@@ -173,7 +173,7 @@ namespace CloudStorage {
 
 		private async Task FetchItemAsync(string itemId)
 		{
-			ItemData item = new ItemData();
+			ItemDetailWriter item = new ItemDetailWriter();
 			await i(itemId, item);
 			est.Add(item);
 			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());

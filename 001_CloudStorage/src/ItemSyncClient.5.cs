@@ -9,7 +9,7 @@ namespace CloudStorage {
 
 			// Public Methods (2) 
 
-		public async Task LoadItemPropertiesAsync(string ItemId, ItemData Record)
+		public async Task LoadItemPropertiesAsync(string ItemId, ItemDetailWriter Record)
 		{
 			// Each field is read only when the response has that property, so absent properties
 			// leave the record unchanged.

@@ -15,7 +15,7 @@ namespace CloudStorage
         private async Task RunRequestAsync(int index)
         {
             TextBuffer2 body = new TextBuffer2();
-            ItemData item = null;
+            ItemDetailWriter item = null;
             LinkOptionsData link = null;
             PermissionOptionsData permission = null;
             switch (index)

@@ -10,7 +10,7 @@ namespace CloudStorage
 	/// with its source.
 	/// </summary>
 	[ComVisible(false)]
-	internal sealed class LinkOptionsData : System.ICloneable {
+	internal sealed partial class LinkOptionsData : System.ICloneable {
 		public LinkOptionsData() {
 			// Calling Reset here gives a new instance the same state as a reset one.
 			this.Reset();

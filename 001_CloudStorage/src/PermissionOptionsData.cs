@@ -10,7 +10,7 @@ namespace CloudStorage
 	/// clone.
 	/// </summary>
 	[ComVisible(false)]
-	internal sealed class PermissionOptionsData : System.ICloneable {
+	internal sealed partial class PermissionOptionsData : System.ICloneable {
 		public PermissionOptionsData() {
 			// Reset runs after the initializers, so a new instance equals a reset one.
 			this.Reset();

@@ -1,0 +1,20 @@
+namespace CloudStorage {
+	/// <summary>ShareFile user (contact): text1 id, text2 first name, text3 last name, text4 company, text5 email,
+	/// text6 creation date. The short getters give the UserList event's values in its order: Y id, S first name,
+	/// J last name, e company, o email, b creation date.</summary>
+	internal sealed partial class ContactFieldSink {
+		public void C() { Reset(); }
+		public void e(string value) { text1.S(value); }
+		public string Y() { return text1.K(); }
+		public void K(string value) { text2.S(value); }
+		public string S() { return text2.K(); }
+		public void H(string value) { text3.S(value); }
+		public string J() { return text3.K(); }
+		public void v(string value) { text4.S(value); }
+		public string e() { return text4.K(); }
+		public void p(string value) { text5.S(value); }
+		public string o() { return text5.K(); }
+		public void r(string value) { text6.S(value); }
+		public string b() { return text6.K(); }
+	}
+}

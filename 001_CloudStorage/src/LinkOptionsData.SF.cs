@@ -1,0 +1,38 @@
+namespace CloudStorage {
+	/// <summary>ShareFile share link: text1 id, text2 URI, text3 title, text4 creation date, text5 expiration date,
+	/// int1 access level, int2 max downloads (-1: no limit), int3 total downloads, int4 share type (0 send, 1 request),
+	/// flag1 view only, flag2 notify on use. The short getters give the LinkList event's values in its order:
+	/// J id, S title, x URI, p share type, q access level, r expiration, n creation date, K view only,
+	/// v max downloads, Y total downloads, o notify on use.</summary>
+	internal sealed partial class LinkOptionsData {
+		public void C() { Reset(); }
+		public void n(string value) { text1.S(value); }
+		public string J() { return text1.K(); }
+		public void XH(string value) { text2.S(value); }
+		public string x() { return text2.K(); }
+		public void J(string value) { text3.S(value); }
+		public string S() { return text3.K(); }
+		public string GetTitle() { return text3.K(); }
+		public void q(string value) { text4.S(value); }
+		public string n() { return text4.K(); }
+		public void a(string value) { text5.S(value); }
+		public string r() { return text5.K(); }
+		public string GetExpirationDate() { return text5.K(); }
+		public void H(int value) { int1 = value; }
+		public int q() { return int1; }
+		public int GetAccessLevel() { return int1; }
+		public void e(long value) { int2 = (int)value; }
+		public int v() { return int2; }
+		public int GetMaxDownloads() { return int2; }
+		public void K(long value) { int3 = (int)value; }
+		public int Y() { return int3; }
+		public void Z(int value) { int4 = value; }
+		public int p() { return int4; }
+		public void U(bool value) { flag1 = value; }
+		public bool K() { return flag1; }
+		public bool IsViewOnly() { return flag1; }
+		public void T(bool value) { flag2 = value; }
+		public bool o() { return flag2; }
+		public bool NotifyOnUse() { return flag2; }
+	}
+}
