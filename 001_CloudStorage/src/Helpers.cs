@@ -17,6 +17,9 @@ namespace CloudStorage {
 			lock (obj) Monitor.PulseAll(obj);
 		}
 		public static void i(object obj) { Signal(obj); }
+		/// <summary>The marker of the running thread (a component answers its own thread's calls at once).</summary>
+		public static object i() { return Thread.CurrentThread; }
+		public static object GetCurrent() { return i(); }
 		public static object D(Hashtable table, object key) { return table[key]; }
 		public static void j(Hashtable table, object key, object value) { table[key] = value; }
 		public static void Put(Hashtable table, string key, string value) { table[key] = value; }

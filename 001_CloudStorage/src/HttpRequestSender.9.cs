@@ -10,7 +10,7 @@ namespace CloudStorage
         /// value as text; otherwise it is a write and returns "". Names not matched here go on to
         /// the general handler qL, or to fqg for the HTTP/3 TLS names.
         /// </summary>
-        protected internal override async System.Threading.Tasks.Task<string> G(CommandRequest v)
+        private async System.Threading.Tasks.Task<string> HttpOptionAsync(CommandRequest v)
         {
 			if (v.H("UsePlatformHTTPClient"))
 			{

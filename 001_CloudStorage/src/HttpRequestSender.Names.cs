@@ -218,9 +218,9 @@ namespace CloudStorage {
 		private byte[] eS() { return GetResponseBody(); }
 		private string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
-		private void ig(int scheme) { SetAuthScheme(scheme); }
-		private void GB(string value) { SetAuthorization(value); }
-		private string dy() { return GetAuthorization(); }
+		protected internal void ig(int scheme) { SetAuthScheme(scheme); }
+		protected internal void GB(string value) { SetAuthorization(value); }
+		protected internal string dy() { return GetAuthorization(); }
 		private string er() { return GetUserAgent(); }
 		private void id(string value) { SetUserAgent(value); }
 		private bool AQ() { return GetKeepAlive(); }
@@ -229,12 +229,12 @@ namespace CloudStorage {
 		private void iS(int value) { SetMaxRedirects(value); }
 		private int y() { return GetLogLevel(); }
 		private void y(int level) { SetLogLevel(level); }
-		private string te() { return GetStatusLine(); }
-		private string tL() { return GetEncodedBody(); }
-		private byte[] tb() { return GetRawBody(); }
+		protected internal string te() { return GetStatusLine(); }
+		protected internal string tL() { return GetEncodedBody(); }
+		protected internal byte[] tb() { return GetRawBody(); }
 		private string em() { return GetCookieHeader(); }
 		private void Lz(bool enabled) { EnableCookies(enabled); }
-		private void iT(string message) { LogInfo(message); }
+		protected internal void iT(string message) { LogInfo(message); }
 		private void pp(string message, string category) { LogVerbose(message, category); }
 		private void pJ(string message, string category) { LogAt(3, message, category); }
 		private void LogDetail(string message, string category) { LogAt(3, message, category); }
@@ -262,6 +262,10 @@ namespace CloudStorage {
 		private void ih(string value) { fpm = value ?? ""; }
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
+		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>
+		protected internal void ir(string user) { referer = user ?? ""; }
+		/// <summary>The password.</summary>
+		protected internal void @in(string password) { acceptHeader = password ?? ""; }
 		private string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
 		private void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
 		private void @or(bool streaming) { uploadStreaming = streaming; }
@@ -333,11 +337,29 @@ namespace CloudStorage {
 			}
 		}
 
-		/// <summary>Method 0: drops the connection.</summary>
-		private Task u() { return DisconnectAsync(); }
+		/// <summary>Action 0 of the request loop: drops the connection (OAuthClient: gets the token).</summary>
+		protected internal virtual Task u() { return DisconnectAsync(); }
 
-		/// <summary>Method 4: clears the target and the challenge state.</summary>
-		private void Z() { ResetState2(); }
+		/// <summary>Action 4 of the request loop: clears the target and the challenge state (OAuthClient: builds the authorization URL).</summary>
+		protected internal virtual void Z() { ResetState2(); }
+
+		/// <summary>The HTTP config level: the HTTP names, then the TCP client's.</summary>
+		protected internal override Task<string> G(CommandRequest request) { return HttpOptionAsync(request); }
+		protected internal Task<string> SendRequestAsync(CommandRequest request) { return HttpOptionAsync(request); }
+
+		/// <summary>Runs an action: 1 GET, 2 POST, 3 HEAD, 5 PUT, 6 DELETE; 0 and 4 are the subclass's actions.</summary>
+		protected internal Task LY(int action) { return ResetStateAsync(action); }
+		/// <summary>The post data of the next request.</summary>
+		protected internal void LF(byte[] data) { fqk = data ?? new byte[0]; }
+		/// <summary>The Content-Type of the next request's body.</summary>
+		protected internal void LX(string value) { contentType2 = value ?? ""; }
+		/// <summary>The URL of the next request.</summary>
+		protected internal void LW(string url) { SetUrl(url ?? ""); }
+		/// <summary>A listening connection ended: reported as a connection status.</summary>
+		protected internal Task HandleStatusAsync(int code, string text) {
+			NotifyConnectionStatus("Disconnected", code, text, "");
+			return Task.FromResult(0);
+		}
 
 		private Task CloseConnectionAsync(bool force) { return f(force, false); }
 

@@ -335,6 +335,14 @@ namespace CloudStorage
 		{
 			return pending == 0;
 		}
+		internal bool IsComplete()
+		{
+			return IsEmpty();
+		}
+		internal System.Threading.Tasks.Task CompleteAsync()
+		{
+			return FlushAsync();
+		}
 		internal void Enqueue(string name, string value)
 		{
 			pending = 1;
@@ -364,6 +372,14 @@ namespace CloudStorage
 		public String GetName()
 		{
 			return name;
+		}
+		public String x()
+		{
+			return name;
+		}
+		public String I()
+		{
+			return value;
 		}
 		public String GetValue()
 		{

@@ -310,7 +310,7 @@ namespace CloudStorage {
             // When the reply has no interval, the current PollingInterval is kept.
             if ((OAuthClient.fD(interval) == false))            //  interval is optional.
             {
-                this.PollingInterval = this.P(interval);
+                this.PollingInterval = OAuthClient.ParseSeconds(interval);
             }
         }
 

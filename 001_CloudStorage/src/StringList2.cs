@@ -19,6 +19,12 @@ namespace CloudStorage {
 		/// <summary>The length of the item at index.</summary>
 		public int r(int index) { return items[index].Length; }
 		public void e(int index, string item) { items[index] = item ?? ""; }
+		public void SetItem(int index, string item) { e(index, item); }
+		/// <summary>Grows with empty items or shrinks to count items.</summary>
+		public void SetCount(int count) {
+			if (count < items.Count) items.RemoveRange(Math.Max(0, count), items.Count - Math.Max(0, count));
+			while (items.Count < count) items.Add("");
+		}
 		public void I(int index) { items.RemoveAt(index); }
 		public int v(string item) { return items.IndexOf(item); }
 		public void Y() { items.Clear(); }

@@ -1,0 +1,409 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	/// <summary>The events of the OAuth component (implemented by the component that owns the client).</summary>
+	internal interface IOAuthEvents {
+		void FireConnected(int connectionId, string endpoint);
+		void FireConnectionStatus(string connectionEvent, int statusCode, string description);
+		void FireDisconnected(int connectionId, string endpoint);
+		void FireEndTransfer(int direction);
+		void FireError(int errorCode, string description);
+		void FireHeader(string field, string value);
+		void FireLaunchBrowser(string[] url, string[] command);
+		void FireLog(int logLevel, string message, string logType);
+		void FireRedirect(string location, bool[] accept);
+		void FireReturnURL(string url, string state, string[] responseHeaders, string[] responseBody);
+		void FireSetCookie(string name, string value, string expires, string domain, string path, bool secure);
+		void FireStartTransfer(int direction);
+		void FireStatus(string httpVersion, int statusCode, string description);
+		void FireTransfer(int direction, long bytesTransferred, int percentDone, byte[] text);
+	}
+
+	/// <summary>
+	/// The half of OAuthClient that its files call but do not hold: the OAuth settings (client, server URLs,
+	/// scope, grant type, client profile, tokens), the grant steps under their short names, the token cache
+	/// and the PKCE and JWT helpers.
+	/// </summary>
+	internal partial class OAuthClient {
+		private readonly IOAuthEvents eventSink;
+
+		// Settings.
+		private string P = "";            // ClientId
+		private string hdq = "";          // ClientSecret
+		private string O = "";            // ServerAuthURL
+		private string hds = "";          // ServerTokenURL
+		private new string f = "";        // AuthorizationScope
+		private new string w = "";        // State
+		private string redirectUri = "";  // ReturnURL
+		private string hdn = "";          // AuthorizationCode (or the device code)
+		private string hdm = "";          // AccessToken
+		private new string L = "";        // RefreshToken
+		private int hdz;                  // token type: 0 Bearer
+		private long tokenLifetime;       // expires_in, seconds
+		private string heg = "";          // response_type override
+		private string heq = "RS256";     // JWT signature algorithm
+		private string jwtJsonKey = "";
+		private string y = "";            // JWT assertion
+		private int c;                    // device code: seconds left
+		private new int m;                // client profile: 0 application, 1 web server, 2 device, 3 browserless, 4 JWT
+		private int grantMode;            // 0 authorization code, 1 implicit, 2 password, 3 client credentials, 4 admin consent
+		private bool hef;                 // the wait for the browser or the device is over
+		private long hee;                 // deadline of the browser wait (ms)
+		private readonly int asy = 1000;  // BrowserResponseTimeout unit (ms)
+		private bool hev;                 // admin consent given
+		private string XL = "";           // PKCE code verifier
+		private string Xi = "";           // token cache file
+		private int webServerPort;
+		private bool webServerSsl;
+		private bool allowLaunchBrowser = true;
+		private string office365Resource = "";
+		private string pendingUserCode = "";
+		private string pendingDeviceCode = "";
+		private readonly ObjectList2 hdr = new ObjectList2();
+		private readonly XmlReader hdx = new XmlReader();
+		private readonly XmlReader JwtXPathSettings = new XmlReader();
+		private readonly ClientSession hdt;
+		private readonly List<string> hfc = new List<string>();
+		private readonly List<string> hfd = new List<string>();
+		private readonly MessageBuffer CleanupHandler;
+		private MessageBuffer pollState { get { return CleanupHandler; } }
+		private object CachedTokenSource;
+		private readonly StringList2 FormVarNames = new StringList2();
+		private readonly StringList2 FormVarValues = new StringList2();
+		private readonly List<string> TokenInfoFields = new List<string>();
+		private readonly List<string> TokenInfoValues = new List<string>();
+		/// <summary>The tokens of every client in this process, by client key (grant type, client, URLs, scope).</summary>
+		private static readonly Dictionary<string, string[]> SharedTokens = new Dictionary<string, string[]>();
+
+		private string AuthorizationUrl = "";
+		private bool AuthorizationRequest = true;
+		private string Username = "";
+		private string WebServerHost = "localhost";
+		private bool ReuseWebServer;
+		private int BrowserResponseTimeout;
+		private bool CreateNoWindow = true;
+		private int PollingInterval = 5;
+		private string DeviceGrantType = "urn:ietf:params:oauth:grant-type:device_code";
+		private int CodeChallengeMethod = 2;
+		private int AuthMethod;
+		private bool EncodeBearerToken;
+		private bool IncludeEmptyRedirectUri;
+		private int JwtServiceProvider;
+		private string JwtIssuer = "";
+		private string JwtSubject = "";
+		private string JwtAudience = "";
+		private int JwtValidityTime = 3600;
+		private string JwtPayload = "";
+		private int JwtCertStoreType = 2;
+		private string JwtCertStore = "";
+		private string JwtCertStorePassword = "";
+		private string JwtCertSubject = "";
+		private string TokenInfoUrl = "";
+		private string Office365ServiceCapability = "";
+		private string Office365ServiceApiVersion = "";
+		private string Office365ServiceEndpoint = "";
+		private string ResponseSuccessHeading = "Authorization Successful";
+		private string ResponseSuccessMessage = "The application has been authorized. You may close this window.";
+		private string ResponseSuccessMarkup = "";
+		private string ResponseFailureHeading = "Authorization Failed";
+		private string ResponseFailureMessage = "The application could not be authorized.";
+		private string ResponseFailureMarkup = "";
+		private string ResponseHelpUrl = "";
+		private string ResponseLicenseUrl = "";
+		private string ResponseProductUrl = "";
+		private string ResponseProductImage = "";
+		private string ResponseCompanyUrl = "";
+		private string ResponseCompanyImage = "";
+		private string Microsoft365AdminConsentTenant = "";
+		private string Microsoft365AdminConsentError = "";
+		private string Microsoft365AdminConsentErrorDesc = "";
+
+		public OAuthClient(object owner, object parent) : base(owner, parent) {
+			eventSink = owner as IOAuthEvents;
+			hdt = new ClientSession(this, awr);
+			CleanupHandler = new MessageBuffer(this, awr);
+		}
+
+		// Settings under the names the component and the config level use.
+		public string GetClientId() { return P; }
+		public void SetClientId(string value) { P = value ?? ""; }
+		public string GetClientSecret() { return hdq; }
+		public void SetClientSecret(string value) { hdq = value ?? ""; }
+		public string GetServerAuthUrl() { return O; }
+		public void SetServerAuthUrl(string value) { O = value ?? ""; }
+		public string GetServerTokenUrl() { return hds; }
+		public void SetServerTokenUrl(string value) { hds = value ?? ""; }
+		public string GetAuthorizationScope() { return f; }
+		public void SetAuthorizationScope(string value) { f = value ?? ""; }
+		public string GetReturnUrl() { return redirectUri; }
+		public void SetReturnUrl(string value) { redirectUri = value ?? ""; }
+		public string GetAuthorizationCode() { return hdn; }
+		public void SetAuthorizationCode(string value) { hdn = value ?? ""; }
+		public string GetRefreshToken() { return L; }
+		public void SetRefreshToken(string value) { L = value ?? ""; }
+		public int GetClientProfile() { return m; }
+		public void SetClientProfile(int value) { m = value; }
+		public int GetGrantType() { return grantMode; }
+		public void SetGrantType(int value) { grantMode = value; }
+		public string GetState() { return w; }
+		public void SetState(string value) { w = value ?? ""; }
+		public string GetAccessToken() { return hdm; }
+		public void SetAccessToken(string value) { hdm = value ?? ""; }
+		public string GetCacheFile() { return Xi; }
+		public void SetCacheFile(string value) { Xi = value ?? ""; }
+		public void AddParam(string name, string value) { M(name, value); }
+		public string GetAuthorizationUrl() { return AuthorizationUrl; }
+
+		/// <summary>GetAuthorizationURL: the authorization URL built from the settings.</summary>
+		public async Task<string> GetAuthorizationUrlAsync() {
+			await GetOAuthAuthorizationURL();
+			return AuthorizationUrl;
+		}
+
+		/// <summary>GetAuthorization: an access token from the cache, a refresh, or the grant of the client profile; the Authorization header value.</summary>
+		public async Task<string> GetAuthorizationAsync() {
+			await LY(0);
+			return GetAuthorization();
+		}
+
+		/// <summary>Action 4 of the request loop: builds the authorization URL.</summary>
+		protected internal override void Z() {
+			if (AuthorizationRequest) AuthorizationUrl = fV().GetAwaiter().GetResult();
+			AuthorizationRequest = true;
+		}
+
+		/// <summary>Action 0 of the request loop: gets the token and makes it the request's Authorization.</summary>
+		protected internal override async Task u() {
+			string header = await AcquireTokenAsync(m == 0 || m == 3);
+			GB(header);
+		}
+
+		/// <summary>The OAuth config level; other names go to the HTTP level.</summary>
+		protected internal override Task<string> G(CommandRequest request) { return SendRequestAsync(request); }
+
+		// The events.
+		public override void FireSSLStatus(string message) { base.FireSSLStatus(message); }
+
+		// The grant steps under their short names.
+		private Task<string> fV() { return BuildAuthorizationUrlAsync(); }
+		private Task fm(bool isRefresh) { return GetToken(isRefresh); }
+		private Task ff() { return ValidateAuthCodeAsync(); }
+		private Task fQ() { return CheckDeviceCodeAsync(); }
+		private void fQ(string returnUrl) { redirectUri = returnUrl ?? ""; }
+		private Task pR() { return ObtainUserCode(); }
+		private Task pz() { return PollDeviceToken(); }
+		private Task fN() { return JwtAssertionAsync(); }
+		private Task fA() { return BrowserLoginAsync(); }
+		private Task fU() { return PasswordGrantAsync(); }
+		private Task fb() { return ClientCredentialsGrantAsync(); }
+		private Task fj() { return LookupTenantAsync(); }
+		private Task fp() { return EnsureTokenAsync(); }
+		private Task<string> fp(string path) { return GetHTMLImg(path); }
+		private Task b(bool allowMissingCode, bool force) { return AuthorizeAsync(allowMissingCode, force); }
+		private Task e(string url, string body, bool reportErrors) { return PostFormAsync(url, body, reportErrors); }
+		private Task e(string[] tokens, string[] refreshTokens, long[] timestamps, long[] lifetimes) { return LoadTokenFieldsAsync(tokens, refreshTokens, timestamps, lifetimes); }
+		private Task<string> fl() { return GetAuthorizationHeaderAsync(); }
+		private Task fC() { return DiscoverServiceEndpointURI(); }
+		private Task fS() { return ReadTokenFileAsync(); }
+		private Task aa(string key) { return WriteTokenFileAsync(key); }
+		private Task ar(string path) { return LockFileAsync(path); }
+		private Task ab(string path) { return UnlockFileAsync(path); }
+		private Task K(string key, string accessToken, string refreshToken, long issuedAt, long expiresIn, bool save) { return SaveTokenRecordAsync(key, accessToken, refreshToken, issuedAt, expiresIn, save); }
+		private Task ValidateTokenAsync() { return RequestTokenInfoAsync(); }
+		private Task<string> BuildProductImageAsync() { return GetProductImageHtmlAsync(); }
+		private Task<string> BuildCompanyImageAsync() { return GetCompanyImageHtmlAsync(); }
+		private Task fi() {
+			CachedTokenSource = CollectionUtil.i();
+			return StartWebServerAsync();
+		}
+		private Task fo() { return hdt.GetConnectionTimeout(); }
+		private Task uk() { return ResetAsync(); }
+		private Task fn(int seconds) { return DelayAsync(seconds * 1000); }
+		private void pE() { ResetPendingCodes(); }
+
+		// Token values.
+		private void a(string accessToken) { hdm = accessToken ?? ""; }
+		private void T(string refreshToken) { L = refreshToken ?? ""; }
+		private new string S() { return L; }
+		private void n(string tokenType) { hdz = StringUtil2.my((tokenType ?? "").Trim(), "Bearer") ? 0 : 1; }
+		private void r(string code) { hdn = code ?? ""; }
+		private void Y(string expiresIn) {
+			long seconds;
+			tokenLifetime = long.TryParse((expiresIn ?? "").Trim(), out seconds) ? seconds : 0;
+			c = (int)Math.Min(int.MaxValue, tokenLifetime);
+		}
+		private long pC() { return tokenLifetime; }
+		private long GetAccessTokenExpiration() { return tokenLifetime; }
+		private new string C() { return hdm; }
+		private string GetAuthorizationTokenType() { return hdz == 0 ? "Bearer" : "Unknown"; }
+		private void SetAuthorizationTokenType(string value) { n(value); }
+		private string GetWebServerResponse() { return ResponseSuccessMarkup; }
+		private void SetWebServerResponse(string value) { ResponseSuccessMarkup = value ?? ""; }
+		private string GetWebServerFailedResponse() { return ResponseFailureMarkup; }
+		private void SetWebServerFailedResponse(string value) { ResponseFailureMarkup = value ?? ""; }
+		private string GetJwtSignatureAlgorithm() { return heq; }
+		private void SetJwtSignatureAlgorithm(string value) { heq = value ?? ""; }
+		private string GetJwtJsonKey() { return jwtJsonKey; }
+		private void SetJwtJsonKey(string value) { jwtJsonKey = value ?? ""; }
+		private string GetOffice365Resource() { return office365Resource; }
+		private void SetOffice365Resource(string value) { office365Resource = value ?? ""; }
+		private string fh() { return office365Resource; }
+		private void fv(string resource) { office365Resource = resource ?? ""; }
+		private int pN() { return webServerPort; }
+		private bool pf() { return webServerSsl; }
+		private bool fM() { return allowLaunchBrowser; }
+		private bool fg(int grant) { return grantMode == grant; }
+		/// <summary>An access token is expected from the flow (admin consent gives none).</summary>
+		private bool pb() { return grantMode != 4; }
+		/// <summary>Neither a client nor an authorization server is set.</summary>
+		private bool fd() { return fD(P) && fD(O); }
+		private string o() { return O; }
+		private void g(string serverAuthUrl) { O = serverAuthUrl ?? ""; }
+		private string fT(string input) { return StringUtil2.T(input); }
+
+		// The client key of the token cache: grant type, client id, secret, URLs and scope.
+		private string M() { return grantMode.ToString(); }
+		private string x() { return P; }
+		private string l() { return hdq; }
+		private new string K() { return O; }
+		private string T() { return hds; }
+		private string b() { return f; }
+		private string fY() { return r(grantMode, P, hdq, O, hds, f); }
+		/// <summary>The cache file's record header of a client.</summary>
+		private static string r(int grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
+			return "OauthGrantType=" + grantType + "\r\nOauthClientID=" + clientId + "\r\nOauthClientSecret=" + clientSecret + "\r\nOauthServerAuthURL=" + authUrl + "\r\nOauthServerTokenURL=" + tokenUrl + "\r\nOauthAuthorizationScope=" + scope + "\r\n";
+		}
+		private static string SharedKey(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
+			return r(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
+		}
+		/// <summary>Reads the process-wide token of a client into the slots (left as they are when there is none).</summary>
+		private static void H(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string[] tokens, string[] refreshTokens, long[] timestamps, long[] lifetimes) {
+			string[] record;
+			lock (SharedTokens) {
+				if (!SharedTokens.TryGetValue(SharedKey(grantType, clientId, clientSecret, authUrl, tokenUrl, scope), out record)) return;
+			}
+			if (tokens[0].Length > 0 && long.Parse(record[2]) <= timestamps[0]) return;
+			tokens[0] = record[0];
+			refreshTokens[0] = record[1];
+			timestamps[0] = long.Parse(record[2]);
+			lifetimes[0] = long.Parse(record[3]);
+		}
+		/// <summary>Keeps a client's token for the other clients of this process.</summary>
+		private static void X(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string token, string refreshToken, long timestamp, long lifetime) {
+			lock (SharedTokens) {
+				SharedTokens[SharedKey(grantType, clientId, clientSecret, authUrl, tokenUrl, scope)] = new[] { token, refreshToken, timestamp.ToString(), lifetime.ToString() };
+			}
+		}
+
+		// Form fields and parameters.
+		/// <summary>The value of a field of the last token response (or of the return URL's query), "" when absent.</summary>
+		private string fK(string name) {
+			for (int i = 0; i < hdr.Count; i++) {
+				HttpHeader field = (HttpHeader)hdr[i];
+				if (!field.GetFlag() && StringUtil2.my(field.GetName(), name)) return field.GetValue();
+			}
+			return "";
+		}
+		private string GetResponseField(string name) { return fK(name); }
+		/// <summary>The value of a field of the selected JSON node.</summary>
+		private string fj(string name) { return hdx.GetChildText(name); }
+		/// <summary>The index of a parameter (flagged entry) by name, -1 when there is none.</summary>
+		private int Y(string name, bool parameter) {
+			for (int i = 0; i < hdr.Count; i++) {
+				HttpHeader field = (HttpHeader)hdr[i];
+				if (field.GetFlag() == parameter && StringUtil2.my(field.GetName(), name)) return i;
+			}
+			return -1;
+		}
+		/// <summary>Sets a parameter of the authorization URL.</summary>
+		private void M(string name, object value) {
+			string text = value == null ? "" : value.ToString();
+			int index = Y(name, true);
+			if (index >= 0) ((HttpHeader)hdr[index]).SetValue(text);
+			else hdr.Add(new HttpHeader(name, text));
+		}
+
+		/// <summary>Splits text at a separator into items.</summary>
+		private void v(string text, string separator, StringList2 items) {
+			items.Y();
+			if (string.IsNullOrEmpty(text)) return;
+			foreach (string item in text.Split(new[] { separator }, StringSplitOptions.None)) items.b(item);
+		}
+
+		// Static helpers.
+		private static bool fD(string value) { return string.IsNullOrEmpty(value); }
+		private static bool U(string a, string b) { return StringUtil2.my(a, b); }
+		private static int ParseSeconds(string value) { return int.Parse(value.Trim()); }
+		/// <summary>An AuthorizationURL that the caller sets is used as it is (not built again).</summary>
+		private static bool ParseAuthorizationUrl(string url) { return fD(url); }
+		/// <summary>The program that opens a URL on this system.</summary>
+		private static string pg() {
+			switch (Environment.OSVersion.Platform) {
+				case PlatformID.Win32NT: return "explorer.exe";
+				case PlatformID.MacOSX: return "open";
+				default: return "xdg-open";
+			}
+		}
+		/// <summary>Opens the URL with the browser command; waits for the command when asked.</summary>
+		private static void v(string command, string url, bool wait, bool createNoWindow) {
+			ProcessStartInfo start = new ProcessStartInfo(command, "\"" + url.Replace("\"", "%22") + "\"");
+			start.UseShellExecute = false;
+			start.CreateNoWindow = createNoWindow;
+			try {
+				Process process = Process.Start(start);
+				if (wait && process != null) process.WaitForExit(5000);
+			} catch (Exception error) {
+				throw new ApiException(815, "Failed to launch the browser: " + error.Message);
+			}
+		}
+
+		/// <summary>The PKCE code challenge of the verifier (made on first use): S256 or plain.</summary>
+		private string fW() {
+			if (XL.Length == 0) {
+				byte[] random = new byte[32];
+				using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(random);
+				XL = Base64Url(random);
+			}
+			if (CodeChallengeMethod != 2) return XL;
+			using (SHA256 sha = SHA256.Create()) return Base64Url(sha.ComputeHash(Encoding.ASCII.GetBytes(XL)));
+		}
+		private static string Base64Url(byte[] data) {
+			return Convert.ToBase64String(data).TrimEnd('=').Replace('+', '-').Replace('/', '_');
+		}
+
+		// The JWT writer.
+		private static void fX(TextBuilder json) { json.uz("{"); }
+		private static void fY(TextBuilder json) { json.uz("}"); }
+		private static void M(string name, string value, TextBuilder json) {
+			AddComma(json);
+			json.uz("\"").uz(name).uz("\":\"").uz((value ?? "").Replace("\\", "\\\\").Replace("\"", "\\\"")).uz("\"");
+		}
+		private static void M(string name, long value, TextBuilder json) {
+			AddComma(json);
+			json.uz("\"").uz(name).uz("\":").uz(value.ToString());
+		}
+		private static void AddComma(TextBuilder json) {
+			string text = json.M();
+			if (text.Length > 0 && text[text.Length - 1] != '{') json.uz(",");
+		}
+		/// <summary>The RS256 signature of the JWT's header and claims, with the certificate's private key.</summary>
+		private static byte[] C(string signingInput, int storeType, string store, string password, string subject) {
+			X509Certificate2 certificate;
+			try {
+				certificate = new X509Certificate2(store, password, X509KeyStorageFlags.Exportable);
+			} catch (CryptographicException error) {
+				throw new ApiException(814, "Cannot load the JWT certificate: " + error.Message);
+			}
+			using (RSA key = certificate.GetRSAPrivateKey()) {
+				if (key == null) throw new ApiException(814, "The JWT certificate has no RSA private key.");
+				return key.SignData(Encoding.ASCII.GetBytes(signingInput), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
+			}
+		}
+	}
+}
