@@ -1,5 +1,5 @@
 #!/usr/bin/env python3
-"""Stand-in for the ImageRamp AI cloud service (the REST host that AICloudAPI calls): the AI cloud can't be
+"""Stand-in for the AI cloud service (the REST host that AICloudAPI calls): the AI cloud can't be
 had here, so this small server answers its requests from what it was given, on 127.0.0.1.
 
 Data folder (--data, default <temp>/aicloud):
@@ -124,7 +124,7 @@ class Handler(BaseHTTPRequestHandler):
 
 
 if __name__ == "__main__":
-    ap = argparse.ArgumentParser(description="ImageRamp AI cloud stand-in")
+    ap = argparse.ArgumentParser(description="AI cloud stand-in")
     ap.add_argument("--port", type=int, default=8080)
     ap.add_argument("--data", default=os.path.join(tempfile.gettempdir(), "aicloud"))
     args = ap.parse_args()
