@@ -1,0 +1,92 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // Starts Azurite's Blob service on a free loopback port, in memory, with an account of its own (AZURITE_ACCOUNTS).
+  public sealed class AzuriteBlob : IDisposable {
+    readonly Process server;
+    public readonly string Url;
+    public const string Account = "solredor";
+    public readonly string Key = Convert.ToBase64String(Guid.NewGuid().ToByteArray());
+
+    public AzuriteBlob() {
+      var l = new TcpListener(IPAddress.Loopback, 0);
+      l.Start();
+      int port = ((IPEndPoint)l.LocalEndpoint).Port;
+      l.Stop();
+      Url = "http://127.0.0.1:" + port + "/" + Account;
+      var psi = new ProcessStartInfo("azurite-blob", "--blobHost 127.0.0.1 --blobPort " + port + " --inMemoryPersistence --silent --disableTelemetry --disableProductStyleUrl") {
+        UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true };
+      psi.EnvironmentVariables["AZURITE_ACCOUNTS"] = Account + ":" + Key;
+      server = Process.Start(psi);
+      server.ErrorDataReceived += (s, e) => { };
+      server.OutputDataReceived += (s, e) => { };
+      server.BeginErrorReadLine();
+      server.BeginOutputReadLine();
+      for (int i = 0; ; i++) {
+        try { using (var c = new TcpClient("127.0.0.1", port)) break; } catch (SocketException) when (i < 100) { Thread.Sleep(200); }
+      }
+    }
+
+    public void Dispose() {
+      server.Kill();
+      server.WaitForExit();
+    }
+  }
+
+  // The Azure Blob client signs every request with SharedKeySigner (BlobContainerClient.SignAndSend: R(account, key),
+  // W(method, url, query, headers)); Azurite checks each signature as the service does.
+  public class AzureBlobTests : IClassFixture<AzuriteBlob> {
+    readonly AzuriteBlob azurite;
+    public AzureBlobTests(AzuriteBlob azurite) { this.azurite = azurite; }
+
+    string Send(string key, string method, string path, string query, byte[] body, params string[] headers) {
+      var signer = new SharedKeySigner(null);
+      var queryParams = new ObjectList2();
+      foreach (string pair in query.Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries)) {
+        string[] nv = pair.Split('=');
+        queryParams.Add(new QueryParam(nv[0], nv[1]));
+      }
+      var headerList = new ObjectList2();
+      headerList.Add(new Header("x-ms-version", "2019-12-12"));
+      for (int i = 0; i < headers.Length; i += 2) headerList.Add(new Header(headers[i], headers[i + 1]));
+      if (body != null) signer.n(body.Length);
+      var auth = new TextBuffer2();
+      signer.R(AzuriteBlob.Account, key);
+      signer.W(method, azurite.Url + path, queryParams, headerList, auth);
+
+      var req = (HttpWebRequest)WebRequest.Create(azurite.Url + path + (query == "" ? "" : "?" + query));
+      req.Method = method;
+      for (int i = 0; i < headerList.Count; i++) {
+        var h = (QueryParam)headerList[i];
+        if (h.x() == "Content-Type") req.ContentType = h.I(); else req.Headers[h.x()] = h.I();
+      }
+      req.Headers["Authorization"] = auth.K();
+      if (body != null) {
+        req.ContentLength = body.Length;
+        using (var s = req.GetRequestStream()) s.Write(body, 0, body.Length);
+      } else if (method == "PUT") req.ContentLength = 0;
+      using (var resp = req.GetResponse()) return new StreamReader(resp.GetResponseStream()).ReadToEnd();
+    }
+
+    [Fact]
+    public void SignedRequestsCreateListPutAndGetABlob() {
+      Send(azurite.Key, "PUT", "/scans", "restype=container", null);
+      Assert.Contains("<Name>scans</Name>", Send(azurite.Key, "GET", "/", "comp=list", null));
+
+      // The blob's address as BuildBlobUri writes it: the name's segments percent-encoded by SharedKeySigner.C.
+      var blob = new TextBuffer2("/scans/");
+      SharedKeySigner.C("Batch 7/page1.txt", blob);
+      byte[] data = Encoding.UTF8.GetBytes("page 1 of batch 7");
+      Send(azurite.Key, "PUT", blob.K(), "", data, "x-ms-blob-type", "BlockBlob", "Content-Type", "text/plain");
+      Assert.Contains("<Name>Batch 7/page1.txt</Name>", Send(azurite.Key, "GET", "/scans", "restype=container&comp=list", null));
+      Assert.Equal("page 1 of batch 7", Send(azurite.Key, "GET", blob.K(), "", null));
+    }
+  }
+}
