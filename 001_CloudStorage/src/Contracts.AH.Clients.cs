@@ -82,13 +82,14 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Base of the XML service clients (Azure Blob, Azure File).</summary>
-	internal abstract class XmlResponseBase : TransferBase {
+	internal abstract partial class XmlResponseBase : TransferBase {
 		protected XmlResponseBase(object owner, object config) : base(owner, config) {
 		}
 
 		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		protected internal override Task ReportErrorAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task SendBodyAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Reads an answer's body as the XML document that the clients select values from.</summary>
+		protected internal override async Task SendBodyAsync(TextBuffer2 body) { iev.p(body.K()); await iev.b(); }
 
 		protected internal virtual void CheckServerError() { throw new NotImplementedException(); } // body: part AH (issue 17)
 		protected internal virtual Task CreateBlobAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
@@ -97,22 +98,30 @@ namespace CloudStorage {
 		public virtual void SetLastRequestText(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		protected internal virtual void ResetRequest() { throw new NotImplementedException(); } // body: part AH (issue 17)
 
-		public int C() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>The number of child elements of the selected element.</summary>
+		public int C() { return iev.Count(); }
 		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
-		public Task<bool> C(string path, TextBuffer2 value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task<bool> C(string path, TextBuffer2 value) {
+			if (!iev.Select(path)) return Task.FromResult(false);
+			value.S(iev.Text());
+			return Task.FromResult(true);
+		}
 		public void GB(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int GetNodeCount() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetNodeText() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public int GetNodeCount() { return iev.Count(); }
+		public string GetNodeText() { return iev.Text(); }
 		public void GN(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		public bool HasResponseText() { throw new NotImplementedException(); } // body: part AH (issue 17)
 		public void ih(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		public void LW(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
 		public void LX(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string q() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, int value, string defaultValue) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, string value, TextBuffer2 target) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>The name of the selected element.</summary>
+		public string q() { return iev.Name(); }
+		/// <summary>Selects the element at a path ("/EnumerationResults/Blobs"); error 102 when there is none.</summary>
+		public void U(string path) { SelectOrFail(path); }
+		/// <summary>Selects a path under the index-th child (one-based) of the element at path.</summary>
+		public void U(string path, int index, string subPath) { SelectOrFail(path + "/[" + index + "]" + subPath); }
+		/// <summary>The selected element's text as a number.</summary>
+		public long Z() { return g(); }
 	}
 
 	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests.</summary>
