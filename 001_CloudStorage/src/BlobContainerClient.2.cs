@@ -355,7 +355,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     AddHeader("copyid", copyId);
     ((TransferBase)this).AddRequestHeader("x-ms-copy-action", "abort");
     // The lease header is sent only when a lease id is set.
-    AddRequestHeaderIfNotEmpty("x-ms-lease-id", snapshotId.K());
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
 
     await ((TransferBase)this).SendCommandAsync(uri.K(), 5, "");
   }
@@ -379,7 +379,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     HeaderEntry entry = new HeaderEntry();
     entry.K(name);
     entry.r(value);
-    signedIdentifiers.Add(entry);
+    requestHeaders.Add(entry);
   }
 
   public async Task SetParamsAsync(string name, string value)
@@ -397,7 +397,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     BuildBlobUri(blobPath.K(), blobName, uri);
 
     AddHeader("comp", "appendblock");
-    AddRequestHeaderIfNotEmpty("x-ms-lease-id", snapshotId.K());
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
     AddRequestHeaderIfNotEmpty("If-Match", ifMatch.K());
 
     await ExecuteRequestAsync(uri.K(), false);

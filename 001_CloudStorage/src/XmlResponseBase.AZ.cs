@@ -27,7 +27,7 @@ namespace CloudStorage {
 		/// <summary>Selects basePath followed by subPath, false when absent.</summary>
 		public Task<bool> n(string basePath, string subPath) { return Task.FromResult(iev.Select(basePath + subPath)); }
 		/// <summary>The path of the selected element.</summary>
-		public string W() { return iev.Path(); }
+		public new string W() { return iev.Path(); }
 		/// <summary>The selected element's text.</summary>
 		public string I() { return iev.Text(); }
 		/// <summary>The selected element's text as a number (0 when empty).</summary>
@@ -36,7 +36,7 @@ namespace CloudStorage {
 			return long.TryParse(iev.Text().Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? value : 0L;
 		}
 		/// <summary>The selected element's text as a flag ("true").</summary>
-		public bool v() { return string.Equals(iev.Text().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
+		public new bool v() { return string.Equals(iev.Text().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
 		/// <summary>Compares the first count characters of two texts (0 when they match).</summary>
 		protected internal int l(string a, string b, int count) { return string.Compare(a ?? "", 0, b ?? "", 0, count, StringComparison.Ordinal); }
 		/// <summary>The reason phrase of a status line.</summary>
