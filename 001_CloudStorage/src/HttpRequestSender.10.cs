@@ -20,6 +20,7 @@ namespace CloudStorage {
         }
 
         public async Task NotifyTransferAsync(int index, long offset, byte[] data) {
+            lastTransferred = offset;
             FireTransfer(index, offset, ggv[index].C(offset), data);
         }
 

@@ -53,7 +53,8 @@ namespace CloudStorage {
 		private IAuthMethod ggq;
 		private IAuthMethod ggs;
 		private long ggu;
-		private readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
+		protected internal readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
+		private long lastTransferred;
 		private IAuthMethod ownedTarget;
 		private string authorizationString = "";
 
@@ -117,7 +118,7 @@ namespace CloudStorage {
 		private string eM { get { return cookieHeader; } set { cookieHeader = value ?? ""; } }
 		private string ev { get { return lastResponseLine; } set { lastResponseLine = value; } }
 		private string w { get { return rangeHeader; } }
-		private byte[] c { get { return RequestBody; } set { RequestBody = value; } }
+		protected internal byte[] c { get { return RequestBody; } set { RequestBody = value; } }
 		private new string X { get { return responseBody; } set { responseBody = value ?? ""; } }
 		private bool B { get { return closeAfterRequest; } set { closeAfterRequest = value; } }
 		private bool pd { get { return sendProxyInfo; } set { sendProxyInfo = value; } }
@@ -273,7 +274,7 @@ namespace CloudStorage {
 		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
 		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
 		private void G() { ResetCounters(); }
-		private void to() { outputBuffer.x(); }
+		protected internal void to() { outputBuffer.x(); }
 		private void ResetResponseState() { FlushBuffer(); }
 		private void SetResponseText(string text) {
 			outputBuffer.x();
@@ -297,7 +298,7 @@ namespace CloudStorage {
 		private void OnParseError(ApiException error) { D(error); }
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
-		private bool Y() {
+		protected internal bool Y() {
 			return fqk.Length > 0 || ggq != null || !StringUtil2.VH(base.k);
 		}
 
@@ -474,6 +475,28 @@ namespace CloudStorage {
 
 		/// <summary>The upload stream (in place of AttachedFile).</summary>
 		private async Task l(IAuthMethod source) { ggq = source; }
+		protected internal Task K(IAuthMethod source) { return l(source); }
+		protected internal void Y(IAuthMethod source) { ggq = source; }
+		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
+		protected internal void W(IAuthMethod target) { ((FormUploader)this).r(target); }
+		protected internal IAuthMethod x() { return ResponseTarget; }
+		/// <summary>The capture of the request body (TransferredRequest on).</summary>
+		protected internal ByteBuffer3 fqq { get { return RequestStream ?? new ByteBuffer3(); } }
+		/// <summary>TransferredRequest is on: the request is kept for RawRequest.</summary>
+		protected internal new bool eG() { return HasCookies(); }
+		protected internal ObjectList2 tw() { return GetResponseHeaders(); }
+		/// <summary>A custom method name for the next request ("" for the action's own).</summary>
+		protected internal void iC(string method) { SetRequestMethod2(method); }
+		/// <summary>The size the response buffer is made ready for.</summary>
+		protected internal void mB(int size) { outputBuffer.e(size); }
+		/// <summary>TransferredDataLimit: the most response bytes kept (0 no limit).</summary>
+		protected internal void ij(long limit) { SetMaxResponseSize(limit); }
+		/// <summary>The response body's mode: 1 kept in memory, 2 written to the target stream, 0 dropped.</summary>
+		protected internal int J() { return fol; }
+		/// <summary>The response body's framing: 0 none yet, 1 Content-Length, 2 chunked.</summary>
+		protected internal new int n() { return ResponseSize; }
+		/// <summary>The bytes transferred so far in the direction of the last transfer event.</summary>
+		protected internal new long b() { return lastTransferred; }
 
 		/// <summary>Prepares a request: the counters, the authorization and the connection target (SendHeadersAsync).</summary>
 		private Task T(string method) { return SendHeadersAsync(method); }

@@ -701,7 +701,7 @@ namespace CloudStorage {
         System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
         Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
         Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
-        return cryptor.CreateDecryptor(key.r(), iv.r());
+        return cryptor.CreateDecryptor(TextFormat.RawBytes(key.r()), TextFormat.RawBytes(iv.r()));
       }
       catch (System.Exception ex) {
         throw new ApiException(ex.Message);
@@ -710,8 +710,8 @@ namespace CloudStorage {
 
     protected internal void DeriveKeyAndIv(TextBuffer2 key, TextBuffer2 iv) {
       if (EncryptionKeyBuffer.W() > 0 && EncryptionIvBuffer.W() > 0) {
-        DeriveKeyFromBytes(EncryptionKeyBuffer.r(), key);
-        DeriveKeyFromBytes(EncryptionIvBuffer.r(), iv);
+        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionKeyBuffer.r()), key);
+        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionIvBuffer.r()), iv);
       }
       else {
         if (CharsetHolder.awi && EncryptionKdf == 0) {
