@@ -713,7 +713,7 @@ Module ModuleStartUp
 
     ''' <summary>
     ''' Reads one profile section of an INI file into module and session state. Results reach other
-    ''' code only through DocTypeProps, IRSession, IREmail and PDFSettings. The local ProfileDataSet
+    ''' code only through MiningProps, DocTypeProps, IRSession, IREmail and PDFSettings. The local ProfileDataSet
     ''' hides the module-level field of the same name.
     ''' </summary>
     Public Sub OALoadSettings(ByVal inProfile As String, _
@@ -951,7 +951,7 @@ Module ModuleStartUp
 
         inBarProps.RegexPattern = GetINISetting(iniFile, inProfile, "BarcodeRegex")
 
-        intempProps = intempProps
+        MiningProps = intempProps
 
         DocTypeProps = inBarProps
 
@@ -1958,7 +1958,7 @@ Module ModuleStartUp
     ''' </summary>
     Private Function PutPPString(ByRef AppName As String, ByRef KeyName As String, ByRef KeyVal As String, ByRef PPFILE As String) As Boolean
         Dim X As Integer
-        X = WritePrivateProfileString(AppName, KeyName, KeyVal, PPFILE)
+        X = WritePrivateProfileString(AppName, KeyName, If(KeyVal, ""), PPFILE)
         PutPPString = (X)
     End Function
 

@@ -727,6 +727,18 @@ Module ModDB
         Return True
     End Function
 
+    ''' <summary>
+    ''' Lists the names of the cloud connections of one I/O type ("Source" or "Destination").
+    ''' </summary>
+    Public Sub DBLoadCloudSourcestoComboBox(ByVal inCombo As Object, ByVal IOType As String)
+        Dim ds As DataSet = QueryDS(SettingsConn, "access", "SELECT CloudName FROM CloudStorage WHERE IOType=@p0 ORDER BY CloudName", IOType)
+        inCombo.Items.Clear()
+        If ds.Tables.Count = 0 Then Exit Sub
+        For Each r As DataRow In ds.Tables(0).Rows
+            inCombo.Items.Add(Txt(r, "CloudName"))
+        Next
+    End Sub
+
     Public Function dbGetCloudStorageDatabyName(ByVal CloudName As String, ByRef CloudType As String, ByRef Field1 As String, ByRef Field2 As String, ByRef Field3 As String, ByRef Field4 As String) As Boolean
         Dim r As DataRow = FirstRow(QueryDS(SettingsConn, "access", "SELECT * FROM CloudStorage WHERE CloudName=@p0", CloudName))
         If r Is Nothing Then Return False

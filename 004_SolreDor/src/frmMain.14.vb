@@ -140,6 +140,8 @@ Partial Public Class frmMain
             txtBackupFolder.Text = ""
             MiningProps.HasAnchorString = False
             MiningProps.AnchorString = ""
+            txtAnchorWord.Text = ""
+            chkShowAnchors.Checked = False
             txtOCRSettingsRegex.Text = ""
             chkSupressCSVColumns.Checked = False
             chkMineForBarcodes.Checked = False
@@ -241,7 +243,7 @@ Partial Public Class frmMain
             txtDocTypeFolderName.Text = MiningProps.FolderString
             txtDocTypeSourceFolder.Text = inProps.SourceFolder
             txtDocTypeDestFolder.Text = MiningProps.DestinationFolder
-            txtBackupFolder.Text = IRSession.BackupFolder
+            txtBackupFolder.Text = inProps.BackupFolder
             chkBackupDocType.Checked = inProps.MoveToBackup
             chkMineForBarcodes.Checked = inProps.BarcodeMining
             chkTextMining.Checked = inProps.TextMining
@@ -251,6 +253,20 @@ Partial Public Class frmMain
             txtOCRSettingsRegex.Text = inProps.Fields(1).RegexRule
             chkCreateSearchablePDF.Checked = inProps.SearchablePDF
             cmbWorkflows.Text = inProps.WorkflowName
+            cmbDestCloud.Visible = False
+            cmbSourceCloud.Visible = False
+            If inProps.DestinationFolder.StartsWith("CloudService:") Then
+                chkDestCloud.Checked = True
+                cmbDestCloud.Text = GetDataKey(inProps.DestinationFolder, 1, ":")
+            Else
+                chkDestCloud.Checked = False
+            End If
+            If inProps.SourceFolder.StartsWith("CloudService:") Then
+                chkSourceCloud.Checked = True
+                cmbSourceCloud.Text = GetDataKey(inProps.SourceFolder, 1, ":")
+            Else
+                chkSourceCloud.Checked = False
+            End If
 
             ' strregions must already hold at least six elements, since indexes 1 to 5 are
             ' written. Otherwise the exception lands in the Catch, and everything after this point

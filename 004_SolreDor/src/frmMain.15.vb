@@ -174,6 +174,8 @@ Partial Public Class frmMain
                             If ZoneAnchorInfo.ToLower.StartsWith("aocr") Then
                                 MiningProps.HasAnchorString = True
                                 MiningProps.AnchorString = GetAnchorString(ZoneAnchorInfo)
+                                txtAnchorWord.Text = MiningProps.AnchorString
+                                txtAnchorWord.Visible = True
                                 If MiningProps.HasAnchorString = True Then
                                     popupNotification("OCRing for Zone Anchor Word")
                                     Dim strocrFullpage As String
@@ -255,6 +257,8 @@ Partial Public Class frmMain
                             If ZoneAnchorInfo.ToLower.StartsWith("aocr") Then
                                 MiningProps.HasAnchorString = True
                                 MiningProps.AnchorString = GetAnchorString(ZoneAnchorInfo)
+                                txtAnchorWord.Text = MiningProps.AnchorString
+                                txtAnchorWord.Visible = True
                                 If MiningProps.HasAnchorString = True Then
                                     popupNotification("OCRing for Zone Anchor Word")
                                     Dim strocrFullpage As String
@@ -479,6 +483,8 @@ Partial Public Class frmMain
             MiningProps.TextMining = chkTextMining.Checked
             MiningProps.DestinationFolder = txtDocTypeDestFolder.Text
             MiningProps.SourceFolder = txtDocTypeSourceFolder.Text
+            MiningProps.AnchorString = txtAnchorWord.Text
+            MiningProps.HasAnchorString = chkShowAnchors.Checked
             MiningProps.QAConfidence = intExtractionConfidence.Value
             MiningProps.BackupFolder = txtBackupFolder.Text
             IRSession.BackupFolder = txtBackupFolder.Text

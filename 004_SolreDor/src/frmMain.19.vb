@@ -191,6 +191,10 @@ Partial Public Class frmMain
         ' This assignment raises txtBarDelimiter_TextChanged, which also fills txtDTBarSeparator
         ' and stores the delimiter again.
         txtBarDelimiter.Text = DocTypeProps.BarDelimiter
+        chkkAuditSendtoQC.Checked = DocTypeProps.AuditReleasetoQC
+        txtQAFolder.Text = ModuleStartUp.QCFolder
+        chkSavetoJPG.Checked = DocTypeProps.SavetoJPG
+        txtBarcodeRegex.Text = DocTypeProps.RegexPattern
 
     End Sub
 

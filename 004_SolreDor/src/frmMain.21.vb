@@ -528,7 +528,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub btnAnchorROI_Click(sender As Object, e As EventArgs)
+    Private Sub btnAnchorROI_Click(sender As Object, e As EventArgs) Handles btnAnchorROI.Click
         gdviewerminingOverview.SetRegionEditable(mvarAnchorROIRegion, True)
 
     End Sub

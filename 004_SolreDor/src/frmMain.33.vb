@@ -554,7 +554,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub btnCloudAdd_Click(sender As Object, e As EventArgs) Handles btnCloudAdd.Click
+    Private Sub btnCloudAdd_Click(sender As Object, e As EventArgs) Handles btnCloudAdd.Click, btnCloudAdd2.Click
         Dim tmp1, tmp2, tmp3, tmp4, tmp5, tmp6 As String
         Dim tmpValue As String
 

@@ -6145,6 +6145,26 @@ Partial Class frmMain
         Me.PanelStructureNode.ResumeLayout(False)
         Me.gboxSecurity.ResumeLayout(False)
         Me.gboxWatermarks.ResumeLayout(False)
+        ' Issue 14: the profile settings of 005's main window (QA folder, anchor word/ROI, cloud source and
+        ' destination, save to JPG, audit send to QC, barcode regex), each beside its kin on the settings tabs.
+        Me.txtQAFolder = New DevComponents.DotNetBar.Controls.TextBoxX() With {.Name = "txtQAFolder", .Size = New Size(200, 21)}
+        Me.chkSourceCloud = New System.Windows.Forms.CheckBox() With {.Name = "chkSourceCloud", .Text = "Cloud Source", .AutoSize = True}
+        Me.cmbSourceCloud = New DevComponents.DotNetBar.Controls.ComboBoxEx() With {.Name = "cmbSourceCloud", .Size = New Size(200, 21), .Visible = False}
+        Me.chkDestCloud = New System.Windows.Forms.CheckBox() With {.Name = "chkDestCloud", .Text = "Cloud Destination", .AutoSize = True}
+        Me.cmbDestCloud = New DevComponents.DotNetBar.Controls.ComboBoxEx() With {.Name = "cmbDestCloud", .Size = New Size(200, 21), .Visible = False}
+        Me.btnCloudAdd2 = New DevComponents.DotNetBar.ButtonX() With {.Name = "btnCloudAdd2", .Text = "Add Cloud", .AutoSize = True}
+        flp54.Controls.AddRange(New Control() {Me.txtQAFolder, Me.chkSourceCloud, Me.cmbSourceCloud, Me.chkDestCloud, Me.cmbDestCloud, Me.btnCloudAdd2})
+        Me.chkSavetoJPG = New System.Windows.Forms.CheckBox() With {.Name = "chkSavetoJPG", .Text = "Save to JPG", .AutoSize = True}
+        flp59.Controls.Add(Me.chkSavetoJPG)
+        Me.chkkAuditSendtoQC = New DevComponents.DotNetBar.Controls.CheckBoxX() With {.Name = "chkkAuditSendtoQC", .Text = "Send to QC", .AutoSize = True}
+        flp14.Controls.Add(Me.chkkAuditSendtoQC)
+        Me.txtBarcodeRegex = New System.Windows.Forms.TextBox() With {.Name = "txtBarcodeRegex", .Size = New Size(200, 21)}
+        flp9.Controls.Add(Me.txtBarcodeRegex)
+        Me.txtAnchorWord = New DevComponents.DotNetBar.Controls.TextBoxX() With {.Name = "txtAnchorWord", .Size = New Size(200, 21), .Visible = False}
+        flp39.Controls.Add(Me.txtAnchorWord)
+        Me.chkShowAnchors = New DevComponents.DotNetBar.CheckBoxItem() With {.Name = "chkShowAnchors", .Text = "Show Anchors"}
+        Me.btnAnchorROI = New DevComponents.DotNetBar.ButtonItem() With {.Name = "btnAnchorROI", .Text = "Anchor ROI"}
+        Me.RibbonBarSettingsViewer.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.chkShowAnchors, Me.btnAnchorROI})
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(1280, 860)
@@ -6154,4 +6174,17 @@ Partial Class frmMain
         Me.ResumeLayout(False)
         Me.PerformLayout()
     End Sub
+
+    Friend WithEvents txtQAFolder As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents chkSourceCloud As System.Windows.Forms.CheckBox
+    Friend WithEvents cmbSourceCloud As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents chkDestCloud As System.Windows.Forms.CheckBox
+    Friend WithEvents cmbDestCloud As DevComponents.DotNetBar.Controls.ComboBoxEx
+    Friend WithEvents btnCloudAdd2 As DevComponents.DotNetBar.ButtonX
+    Friend WithEvents chkSavetoJPG As System.Windows.Forms.CheckBox
+    Friend WithEvents chkkAuditSendtoQC As DevComponents.DotNetBar.Controls.CheckBoxX
+    Friend WithEvents txtBarcodeRegex As System.Windows.Forms.TextBox
+    Friend WithEvents txtAnchorWord As DevComponents.DotNetBar.Controls.TextBoxX
+    Friend WithEvents chkShowAnchors As DevComponents.DotNetBar.CheckBoxItem
+    Friend WithEvents btnAnchorROI As DevComponents.DotNetBar.ButtonItem
 End Class

@@ -269,10 +269,8 @@ Partial Public Class frmWatchFolder
 
             btnStartThreads.Text = "Stop"
 
-            ' The thread count is the text of the selected item up to its first space, and that
-            ' text must convert to a number. For example, "4 Threads" starts four workers with IDs
-            ' 1 to 4.
-            Dim intThread As Integer = Int(Split(cboMaxProcesses.SelectedItem, " ")(0))
+            ' Single, Dual and Quad (index 0, 1, 2) start one, two and four workers, as in CollectFolders.
+            Dim intThread As Integer = If(cboMaxProcesses.SelectedIndex = 2, 4, cboMaxProcesses.SelectedIndex + 1)
 
             Dim NewItem As frmWatchFolder.ThreadItem
             Dim NewThread As clsWorkerThread
@@ -535,6 +533,8 @@ Partial Public Class frmWatchFolder
                     ListBox4.Items.Add(strText)
             End Select
         End SyncLock
+        ' A worker has sent a document to QA: the host refreshes its QA queue.
+        RaiseEvent FileSenttoQA(strText)
     End Sub
 
     Public Sub CleanUpThreads(ByVal ThreadNo As Integer, ByVal strText As String)

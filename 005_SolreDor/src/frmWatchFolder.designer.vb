@@ -424,7 +424,7 @@ Partial Class frmWatchFolder
         Me.Panel3.Controls.Add(Me.scStatus)
         Me.lstProcessLog.Name = "lstProcessLog"
         Me.btnStartThreads.Name = "btnStartThreads"
-        Me.btnStartThreads.Text = "Start Threads"
+        Me.btnStartThreads.Text = "Start Batch"
         Me.btnStartThreads.AutoSize = True
         Me.cboMaxProcesses.Name = "cboMaxProcesses"
         Me.cboMaxProcesses.Size = New Size(200, 21)
@@ -603,6 +603,7 @@ Partial Class frmWatchFolder
         Me.btnProcessFolder.AutoSize = True
         Me.btnStart.Name = "btnStart"
         Me.btnStart.Text = "Start"
+        Me.btnStart.Tag = "stopped"
         Me.btnStart.AutoSize = True
         Me.lblEdition.Name = "lblEdition"
         Me.lblEdition.Text = "Edition"

@@ -9,7 +9,7 @@ Imports SolreDor.ModuleStartUp
 ''' </summary>
 Public Class DbJobTests
     ''' <summary>The user answers the next dialog that fits, while the handler waits on it.</summary>
-    Private Shared Sub AnswerNext(fits As Func(Of Form, Boolean), answer As Action(Of Form))
+    Friend Shared Sub AnswerNext(fits As Func(Of Form, Boolean), answer As Action(Of Form))
         Dim t As New Windows.Forms.Timer With {.Interval = 100}
         AddHandler t.Tick, Sub()
                                Dim d As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(fits)

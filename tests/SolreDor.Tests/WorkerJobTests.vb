@@ -14,12 +14,12 @@ Imports System.Reflection
 ''' conversion, barcode, OCR and audit steps (clsWorkerThread, ModDB on MariaDB) and the licence check.
 ''' </summary>
 Public Class WorkerJobTests
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "solredor-tests", Guid.NewGuid.ToString("N"))).FullName
     End Function
 
     ''' <summary>A white 200 dpi page with a Code 128 barcode, or a line of printed text.</summary>
-    Private Shared Sub MakePage(file As String, barcode As String, text As String)
+    Friend Shared Sub MakePage(file As String, barcode As String, text As String)
         Using page As New Bitmap(1700, 1100, PixelFormat.Format24bppRgb), g As Graphics = Graphics.FromImage(page)
             page.SetResolution(200, 200)
             g.Clear(Color.White)
@@ -34,7 +34,7 @@ Public Class WorkerJobTests
     End Sub
 
     ''' <summary>Audits to MariaDB: the "mySQL" choice in the program's default.ini, read by LoadProcessingSettings.</summary>
-    Private Shared Sub UseMariaDBAudit()
+    Friend Shared Sub UseMariaDBAudit()
         DefaultiniFile = Path.Combine(NewFolder(), "default.ini")
         SaveINISetting(DefaultiniFile, "Audits", "DBType", "mySQL")
         strPrivacyAuditConn = strAuditConn ' as at start-up, before an "access" choice replaced it
@@ -63,9 +63,6 @@ Public Class WorkerJobTests
         DocTypeProps.StampYpos = 33
         DocTypeProps.BarDelimiter = "-"
         DocTypeProps.RejectOnNoFirstPageBardcode = True
-        ' Mono cannot pass Nothing through the Declare's ByVal String (Windows passes NULL): the settings
-        ' form fills this text before it saves
-        DocTypeProps.SeparatorSCript = ""
         Assert.True(SaveBarcodeSettings(profile))
         Dim loaded As structBarcode = LoadProcessingSettings(profile)
         Assert.Equal(3, loaded.Confidencethreshold)

@@ -1,0 +1,126 @@
+Imports System.Windows.Forms
+Imports SolreDor
+Imports SolreDor.ModCCP
+Imports SolreDor.ModDB
+Imports SolreDor.ModuleStartUp
+
+''' <summary>
+''' The batch jobs of issue 14, from the main window: profile save, Start watching, the manual batch,
+''' profile import, profile reopen, the QA queue and the cloud source.
+''' </summary>
+Public Class BatchJobTests
+    ''' <summary>
+    ''' Runs body on the UI thread with a settings DB of its own (so only this test's profiles are
+    ''' watched) and audits to MariaDB; the program's INI and the profile INIs are removed after.
+    ''' </summary>
+    Private Shared Sub Isolated(profiles As String(), body As Action)
+        Dim conn As String = indexConnString, ini As String = DefaultiniFile
+        indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Path.Combine(WorkerJobTests.NewFolder(), "settings.mdb") & "; User Id=; Password="
+        WorkerJobTests.UseMariaDBAudit()
+        Directory.CreateDirectory(App_Path() & "settings")
+        Try
+            OnSta(body)
+        Finally
+            indexConnString = conn : DefaultiniFile = ini
+            For Each p As String In profiles
+                File.Delete(App_Path() & "settings\" & p & ".ini")
+            Next
+        End Try
+    End Sub
+
+    ''' <summary>A profile in the settings DB and its INI, reading Code 128 barcodes.</summary>
+    Private Shared Sub MakeProfile(name As String, props As MiningDef)
+        If props.Fields Is Nothing Then ReDim props.Fields(10)
+        Assert.True(DBCreateProfileSettings(name, "", props))
+        DocTypeProps = LoadProcessingSettings(name)
+        DocTypeProps.Type = 4
+        DocTypeProps.MaxLength = 40
+        Assert.True(SaveBarcodeSettings(name))
+    End Sub
+
+    Private Shared Function WatchScreen(f As frmMain) As frmWatchFolder
+        f.TabItemWatching.PerformClick()
+        Return f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
+    End Function
+
+    ''' <summary>The statuses of a profile's DocsProcessed rows, in order.</summary>
+    Private Shared Function Statuses(profile As String) As String
+        Dim rows As DataSet = getDataSet("SELECT Status FROM DocsProcessed WHERE ProfileName='" & profile & "' ORDER BY ID", strPrivacyAuditConn, "mySQL")
+        Return String.Join(",", rows.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+    End Function
+
+    Private Shared Function Released(folder As String) As String()
+        If Not Directory.Exists(folder) Then Return {}
+        Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray
+    End Function
+
+    <Fact>
+    Public Sub NewProfileWithUnsetTextsSavesEveryIniSection()
+        Dim name As String = "Save" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Isolated({name}, Sub()
+                             Using f As frmMain = OpenMainWindow()
+                                 DbJobTests.AnswerNext(Function(d) d.GetType Is GetType(Form) AndAlso d.Controls.OfType(Of TextBox).Any,
+                                                       Sub(d)
+                                                           d.Controls.OfType(Of TextBox).Single.Text = name
+                                                           d.AcceptButton.PerformClick()
+                                                       End Sub)
+                                 f.btnCreateNew.PerformClick()
+                                 f.txtDocTypeSourceFolder.Text = "/tmp/" & name & "/in"
+                                 f.txtDocTypeDestFolder.Text = "/tmp/" & name & "/out"
+                                 f.btnSaveDocType.PerformClick()
+                             End Using
+                             Assert.DoesNotContain(Shown, Function(m) m.Contains("Savesettings"))
+                             Dim ini As String = File.ReadAllText(DefaultiniFile)
+                             Assert.Contains("[Mining]", ini)
+                             Assert.Contains("[Indexing]", ini)
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StartWatchingReleasesTheProfilesFilesAndASecondPressStops()
+        Dim name As String = "Watch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "code.png"), "BAT12345", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "plain.png"), "", "Plain page")
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 Assert.Equal("Single", watch.cboMaxProcesses.SelectedItem)
+                                 watch.btnStart.PerformClick()
+                                 ' the first round comes 6 s after the press
+                                 Assert.True(WaitFor(Function() Statuses(name) = "Completed,Completed"), Statuses(name))
+                                 Assert.Equal({"code.pdf", "plain.pdf"}, Released(outFolder))
+                                 watch.btnStart.PerformClick()
+                                 Assert.Equal("stopped", watch.btnStart.Tag)
+                                 Assert.False(watch.TimerWatch.Enabled)
+                             End Using
+                         End Sub)
+    End Sub
+
+    ''' <summary>The manual batch runs the files of its folder under the profile of slot 0, which Start loads.</summary>
+    <Fact>
+    Public Sub ManualBatchWithDualThreadsProcessesEveryFile()
+        Dim name As String = "Batch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Directory.CreateDirectory(Path.Combine(root, "out")).FullName
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "one.png"), "", "One")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "two.png"), "", "Two")
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = Path.Combine(root, "watched"), .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 watch.btnStart.PerformClick()
+                                 ' more than one thread is the Enterprise edition's: the test begins behind the licence check
+                                 IRSession.EntEdition = True
+                                 watch.cboMaxProcesses.SelectedItem = "Dual"
+                                 watch.txtSourceFolder.Text = inFolder
+                                 watch.txtDestFolder.Text = outFolder
+                                 watch.btnStartThreads.PerformClick()
+                                 Assert.Equal(2, watch.lstThreads.Items.Count)
+                                 Assert.True(WaitFor(Function() Released(outFolder).Length = 2), String.Join(",", Released(outFolder)))
+                                 Assert.Equal({"one.pdf", "two.pdf"}, Released(outFolder))
+                             End Using
+                         End Sub)
+    End Sub
+End Class
