@@ -592,7 +592,7 @@ Partial Public Class frmMain
                         ' New doc types are added under the first root node of the tree.
                         tmpnode = AdvTreeDocTypes.Nodes(0)
                         resultnode = New DevComponents.AdvTree.Node()
-                        resultnode.Style.BackColor = Color.Transparent
+                        resultnode.Style = New DevComponents.DotNetBar.ElementStyle With {.BackColor = Color.Transparent}
                         resultnode.Text = i
                         resultnode.Tag = ""
                         resultnode.CheckBoxVisible = False

@@ -123,4 +123,84 @@ Public Class BatchJobTests
                              End Using
                          End Sub)
     End Sub
+
+    <Fact>
+    Public Sub IniWithTwoProfileSectionsImportsAsTwoProfilesWithTheirOwnFolders()
+        Dim a As String = "ImpA" & Guid.NewGuid.ToString("N").Substring(0, 8), b As String = "ImpB" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim root As String = WorkerJobTests.NewFolder(), ini As String = Path.Combine(root, "profiles.ini")
+        File.WriteAllLines(ini, {"[General]", "SleepWait=200", "[" & a & "]", "SourceFolder=" & root & "/a/in", "DestFolder=" & root & "/a/out", "FileRenameString=%bar1",
+                                 "[" & b & "]", "SourceFolder=" & root & "/b/in", "DestFolder=" & root & "/b/out", "FileRenameString=%filename"})
+        Isolated({a, b, "General"}, Sub()
+                                        Using f As frmMain = OpenMainWindow()
+                                            ' the user picks the file in the open dialog
+                                            Dim part = Function(n As String) GetType(FileDialog).GetField(n, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f.OpenFileDialog1)
+                                            DbJobTests.AnswerNext(Function(d) d Is part("form") AndAlso d.Visible,
+                                                                  Sub(d)
+                                                                      CType(part("fileNameComboBox"), ComboBox).Text = ini
+                                                                      CType(part("openSaveButton"), Button).PerformClick()
+                                                                  End Sub)
+                                            f.btnLoadDTC.PerformClick()
+                                        End Using
+                                        Assert.DoesNotContain(Shown, Function(m) m.Contains("Object reference"))
+                                        Dim pa As New MiningDef, pb As New MiningDef
+                                        Assert.True(LoadProfileDBSettings(a, pa))
+                                        Assert.True(LoadProfileDBSettings(b, pb))
+                                        Assert.Equal({root & "/a/in", root & "/a/out", "%bar1"}, {pa.SourceFolder, pa.DestinationFolder, pa.FileRenameString})
+                                        Assert.True(pa.BarcodeMining)
+                                        Assert.Equal({root & "/b/in", root & "/b/out", "%filename"}, {pb.SourceFolder, pb.DestinationFolder, pb.FileRenameString})
+                                    End Sub)
+    End Sub
+
+    ''' <summary>Clicks a profile of the doc-type tree, as the user opens it for editing.</summary>
+    Private Shared Sub OpenProfile(f As frmMain, name As String)
+        f.btnRefreshProfiles.PerformClick()
+        f.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Single(Function(n) n.Text = name).PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub SavedProfileReopensWithItsBackupFolder()
+        Dim name As String = "Backup" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = root & "/in", .DestinationFolder = root & "/out", .BackupFolder = root & "/backup",
+                                         .MoveToBackup = True, .FileRenameString = "", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 Assert.Equal(root & "/backup", f.txtBackupFolder.Text)
+                                 f.btnSaveDocType.PerformClick()
+                             End Using
+                             Assert.DoesNotContain(Shown, Function(m) m.Contains("Backup Folder"))
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ProfileWithACloudSourceIsSavedAndReopenedWithIt()
+        Dim name As String = "Cloud" & Guid.NewGuid.ToString("N").Substring(0, 8), cloud As String = "S3" & name
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = "/tmp/" & name & "/in", .DestinationFolder = "/tmp/" & name & "/out", .FileRenameString = "", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 ' a source connection is added from the folders tab
+                                 DbJobTests.AnswerNext(Function(d) TypeOf d Is frmCloudStorage,
+                                                       Sub(d)
+                                                           Dim c As frmCloudStorage = CType(d, frmCloudStorage)
+                                                           c.txtCloudStorageName.Text = cloud
+                                                           c.cmbCloudType.SelectedIndex = 0
+                                                           c.cmbCloudIOType.SelectedIndex = 0
+                                                           c.btnSave.PerformClick()
+                                                       End Sub)
+                                 f.RibbonTabSettings.PerformClick()
+                                 f.TabControlSettings.SelectedTab = f.TabSettingsFolders
+                                 f.btnCloudAdd2.PerformClick()
+                                 OpenProfile(f, name)
+                                 f.chkSourceCloud.Checked = True
+                                 f.cmbSourceCloud.SelectedItem = cloud
+                                 Assert.Equal("CloudService:" & cloud, f.txtDocTypeSourceFolder.Text)
+                                 f.btnSaveDocType.PerformClick()
+                                 f.chkSourceCloud.Checked = False
+                                 OpenProfile(f, name)
+                                 Assert.True(f.chkSourceCloud.Checked)
+                                 Assert.Equal(cloud, f.cmbSourceCloud.Text)
+                                 Assert.Equal("CloudService:" & cloud, f.txtDocTypeSourceFolder.Text)
+                             End Using
+                         End Sub)
+    End Sub
 End Class
