@@ -253,20 +253,6 @@ Partial Public Class frmMain
             txtOCRSettingsRegex.Text = inProps.Fields(1).RegexRule
             chkCreateSearchablePDF.Checked = inProps.SearchablePDF
             cmbWorkflows.Text = inProps.WorkflowName
-            cmbDestCloud.Visible = False
-            cmbSourceCloud.Visible = False
-            If inProps.DestinationFolder.StartsWith("CloudService:") Then
-                chkDestCloud.Checked = True
-                cmbDestCloud.Text = GetDataKey(inProps.DestinationFolder, 1, ":")
-            Else
-                chkDestCloud.Checked = False
-            End If
-            If inProps.SourceFolder.StartsWith("CloudService:") Then
-                chkSourceCloud.Checked = True
-                cmbSourceCloud.Text = GetDataKey(inProps.SourceFolder, 1, ":")
-            Else
-                chkSourceCloud.Checked = False
-            End If
 
             ' strregions must already hold at least six elements, since indexes 1 to 5 are
             ' written. Otherwise the exception lands in the Catch, and everything after this point
@@ -382,6 +368,22 @@ Partial Public Class frmMain
             End If
 
             combIndexProfile.Text = inProps.WorkflowName
+            ' A "CloudService:<name>" folder is a cloud connection (005's load): its box is checked and the
+            ' connection chosen. A profile without folders ends the load here.
+            cmbDestCloud.Visible = False
+            cmbSourceCloud.Visible = False
+            If inProps.DestinationFolder.StartsWith("CloudService:") Then
+                chkDestCloud.Checked = True
+                cmbDestCloud.Text = GetDataKey(inProps.DestinationFolder, 1, ":")
+            Else
+                chkDestCloud.Checked = False
+            End If
+            If inProps.SourceFolder.StartsWith("CloudService:") Then
+                chkSourceCloud.Checked = True
+                cmbSourceCloud.Text = GetDataKey(inProps.SourceFolder, 1, ":")
+            Else
+                chkSourceCloud.Checked = False
+            End If
 
         Catch ex As Exception
             Return

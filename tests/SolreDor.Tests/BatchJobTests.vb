@@ -203,4 +203,47 @@ Public Class BatchJobTests
                              End Using
                          End Sub)
     End Sub
+
+    ''' <summary>
+    ''' A text-mining profile whose zone finds nothing sends each document to QA: with a QA folder set
+    ''' in the window and "send to QA" on, the copy lands there and the main window's QA queue lists it;
+    ''' one is released and one rejected from the queue.
+    ''' </summary>
+    <Fact>
+    Public Sub DocumentsSentToQAShowInTheQueueAndAreReleasedOrRejected()
+        Dim name As String = "QA" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out"), qa As String = Path.Combine(root, "qa")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "first.png"), "", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "second.png"), "", "")
+        Isolated({name}, Sub()
+                             SaveINISetting(DefaultiniFile, "General", "RejectToQA", "True")
+                             SaveINISetting(DefaultiniFile, "OCR", "OCRMode", "Tesseract")
+                             Dim props As New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "",
+                                                              .WorkflowName = "", .TextMining = True, .QAConfidence = 60}
+                             ReDim props.Fields(10)
+                             props.Fields(1).Name = "Word"
+                             props.Fields(1).zoneLocation = "OCR:80:395:230:80"
+                             MakeProfile(name, props)
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 f.txtQAFolder.Text = qa
+                                 f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
+                                 Dim queue = Function() tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.EndsWith("(" & name & ")")).ToList
+                                 Assert.True(WaitFor(Function() queue().Count = 2), Statuses(name))
+                                 watch.btnStart.PerformClick()
+                                 Assert.Equal({"first.png", "second.png"}, Released(qa))
+                                 tree.SelectedNode = queue().First(Function(n) n.Text.StartsWith("first"))
+                                 f.btnRelease2.PerformClick()
+                                 tree.SelectedNode = queue().Single
+                                 AnswerYes = "reject"
+                                 f.btnReject2.PerformClick()
+                                 Assert.Empty(queue())
+                             End Using
+                             Assert.Equal("Completed,Rejected", Statuses(name))
+                             Assert.Equal({"first.png"}, Released(outFolder))
+                         End Sub)
+    End Sub
 End Class

@@ -12,11 +12,14 @@ Imports SolreDor.ModuleStartUp
 ''' </summary>
 Friend Module FormRun
     Friend Shown As New List(Of String)
+    ''' <summary>A message box whose text holds this is answered Yes; the others are closed.</summary>
+    Friend AnswerYes As String
     Private Before As List(Of Form)
 
     Friend Sub OnSta(body As Action)
         Dim err As Exception = Nothing
         Shown.Clear()
+        AnswerYes = Nothing
         Dim session = IRSession, mining = MiningProps, barcodes = DocTypeProps, ocr = OCRSettings, pdf = PDFSettings
         Dim auditConn As String = strPrivacyAuditConn, auditMain As String = strAuditConn, settingsDB As String = SettingDatabaseFile, service As Boolean = RunningAsService
         Before = Application.OpenForms.Cast(Of Form).ToList
@@ -52,7 +55,8 @@ Friend Module FormRun
                 CType(f, frmUserLogin).btnCancel.PerformClick()
             ElseIf f.GetType.Name = "MessageBoxForm" Then
                 text = "message box: " & f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
-                f.Close()
+                Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
+                If AnswerYes IsNot Nothing AndAlso text.Contains(AnswerYes) AndAlso yes IsNot Nothing Then yes.PerformClick() Else f.Close()
             ElseIf TypeOf f Is DevComponents.DotNetBar.TransientMessageWindow Then
                 text = String.Join(" ", f.Controls(0).Controls.OfType(Of Label).Select(Function(l) l.Text))
             End If
