@@ -28,14 +28,9 @@ Public Class BatchJobTests
         End Try
     End Sub
 
-    ''' <summary>A profile in the settings DB and its INI, reading Code 128 barcodes.</summary>
     Private Shared Sub MakeProfile(name As String, props As MiningDef)
         If props.Fields Is Nothing Then ReDim props.Fields(10)
         Assert.True(DBCreateProfileSettings(name, "", props))
-        DocTypeProps = LoadProcessingSettings(name)
-        DocTypeProps.Type = 4
-        DocTypeProps.MaxLength = 40
-        Assert.True(SaveBarcodeSettings(name))
     End Sub
 
     Private Shared Function WatchScreen(f As frmMain) As frmWatchFolder
@@ -45,8 +40,8 @@ Public Class BatchJobTests
 
     ''' <summary>The statuses of a profile's DocsProcessed rows, in order.</summary>
     Private Shared Function Statuses(profile As String) As String
-        Dim rows As DataSet = getDataSet("SELECT Status FROM DocsProcessed WHERE ProfileName='" & profile & "' ORDER BY ID", strPrivacyAuditConn, "mySQL")
-        Return String.Join(",", rows.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString))
+        Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed ORDER BY ID", strPrivacyAuditConn, "mySQL")
+        Return String.Join(",", rows.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) r(0).ToString = profile).Select(Function(r) r(1).ToString))
     End Function
 
     Private Shared Function Released(folder As String) As String()
