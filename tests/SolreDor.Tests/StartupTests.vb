@@ -54,7 +54,7 @@ Friend Module FormRun
                 CType(f, frmUserLogin).btnCancel.PerformClick()
             ElseIf f.GetType.Name = "MessageBoxForm" Then
                 text = "message box: " & f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)
-                Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "Yes")
+                Dim yes As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text.Replace("&", "") = "Yes")
                 If yes IsNot Nothing AndAlso AnswerYes.Any(Function(a) text.Contains(a)) Then yes.PerformClick() Else f.Close()
             ElseIf TypeOf f Is DevComponents.DotNetBar.TransientMessageWindow Then
                 text = String.Join(" ", f.Controls(0).Controls.OfType(Of Label).Select(Function(l) l.Text))
