@@ -16,5 +16,9 @@ namespace CloudStorage {
 		public string o() { return text5.K(); }
 		public void r(string value) { text6.S(value); }
 		public string b() { return text6.K(); }
+		public string GetFirstName() { return text2.K(); }
+		public string GetLastName() { return text3.K(); }
+		public string GetCompany() { return text4.K(); }
+		public string GetEmail() { return text5.K(); }
 	}
 }

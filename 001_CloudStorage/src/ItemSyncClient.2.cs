@@ -44,7 +44,7 @@ base.GB(value);
   }
  }
  else {
-  url.S("https://[SUBDOMAIN].sf-api.com/sf/v3");
+  url.S(ServiceUrl());
   // Caller-supplied parameters are queued before the operation's own, so on the address they come
   // first.
   for (int i = 0; i < extraParams.Count; i++) {

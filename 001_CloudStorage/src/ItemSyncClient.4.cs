@@ -77,14 +77,14 @@ namespace CloudStorage
         link.U(v());
 
       if (await t(itemId, "MaxDownloads"))
-        link.e(g());
+        link.e(Z());
 
       // This key is a nested path under itemId rather than a top-level entry.
       if (await t(itemId, "Settings/NotifyOnUse"))
         link.T(v());
 
       if (await t(itemId, "TotalDownloads"))
-        link.K(g());
+        link.K(Z());
     }
 
     /// <summary>

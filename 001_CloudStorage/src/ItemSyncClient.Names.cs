@@ -1,0 +1,101 @@
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+  /// <summary>
+  /// ItemSyncClient's other half (part SF): the second names under which ItemSyncClient.2-.7 reach its fields and
+  /// methods. Lists: est the items (shareItems), esu the share links (entityList), esw the users (noteList), esv
+  /// the permissions (linkList); etp the id an answer gives (tempPath), etn the new link's URI (uploadId), eue the
+  /// OAuth state, ics the scratch text (ExtraBuffer), eth the chunk being sent (checksumBuffer), jx the encrypted
+  /// copy's path (resolvedPath); the user fields of UpdateUser (y/firstName, etl/lastName, V/company) and the new
+  /// folder's name (etq/folderName) are folderId2, emailAddress2, sessionToken and label. Each command's answer is
+  /// read by the list readers below (pW/pI items, m links, pU users, pA permissions).
+  /// </summary>
+  internal sealed partial class ItemSyncClient {
+    private int permissionIndex;
+
+    private ObjectList2 est { get { return shareItems; } }
+    private ObjectList2 esu { get { return entityList; } }
+    private ObjectList2 esw { get { return noteList; } }
+    private ObjectList2 esv { get { return linkList; } }
+    private ObjectList2 permissions { get { return linkList; } }
+    private int ety { get { return permissionIndex; } set { permissionIndex = value; } }
+    private TextBuffer2 etp { get { return tempPath; } }
+    private TextBuffer2 etn { get { return uploadId; } }
+    private TextBuffer2 etq { get { return label; } }
+    private TextBuffer2 folderName { get { return label; } }
+    private TextBuffer2 y { get { return folderId2; } }
+    private TextBuffer2 firstName { get { return folderId2; } }
+    private TextBuffer2 etl { get { return emailAddress2; } }
+    private TextBuffer2 lastName { get { return emailAddress2; } }
+    private TextBuffer2 V { get { return sessionToken; } }
+    private TextBuffer2 company { get { return sessionToken; } }
+    private TextBuffer2 jx { get { return resolvedPath; } }
+    private TextBuffer2 ics { get { return ExtraBuffer; } }
+    private ByteBuffer2 eth { get { return checksumBuffer; } }
+    private ByteBuffer2 uploadData { get { return bodyBuffer; } }
+    private OAuthAuthorizer eue { get { return oauthHelper; } }
+    private ContactFieldSink contact { get { return requestOptions; } }
+    private PermissionOptionsData newPermission { get { return sessionInfo; } }
+    /// <summary>A resumable (chunked) upload is sent as a streamed one.</summary>
+    private bool ick { get { return AutoCloseFlag; } }
+    private TextBuffer2 localFile { get { return new TextBuffer2(GetLocalFile()); } }
+
+    private void pd() { EnsureSubdomainSet(); }
+    private void jy(string value, string message) { CheckNotEmpty(value, message); }
+    private void Y(string id, int kind) { ValidateItemId(id, kind); }
+    private ItemDetailWriter FindItem(string id) { return FindShareItem(id); }
+    private LinkOptionsData FindLink(string id) { return FindEntity(id); }
+    private int py(string type) { return ParseItemType(type); }
+    private string pB() { return GetTransferMode(); }
+    private void L(ByteBuffer2 data, string file, TextBuffer2 hash) { ComputeMd5(data, file, hash); }
+    /// <summary>SearchPageSize.</summary>
+    private int g() { return GetChunkSize(); }
+    private void U(int value) { SetChunkSize(value); }
+    private void U(bool decrypt, long contentLength, bool startProgress) { BeginTransferCore(decrypt, contentLength, startProgress); }
+    private Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
+    private void ce(TextBuffer2 body) { ReadBodyText(body); }
+    private Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }
+    private Task ExecuteCommandAsync(int operation) { return ProcessResponseAsync(operation); }
+    private Task pe() { return RunSyncAsync(); }
+    private Task SendBodyAsync(string path, string name, TextBuffer2 output) { return ReadCombinedAsync(path, name, output); }
+    /// <summary>True when the answer has a value at path followed by name.</summary>
+    private Task<bool> t(string path, string name) { return TryReadAsync(path + name); }
+
+    // The fields of one entry of an answer.
+    private Task J(string path, ItemDetailWriter item) { return PrepareItemAsync(path, item); }
+    private Task i(string path, ItemDetailWriter item) { return LoadItemPropertiesAsync(path, item); }
+    private Task n(string path, LinkOptionsData link) { return SaveEntityAsync(path, link); }
+    private Task f(string path, ContactFieldSink user) { return LoadContactPropertiesAsync(path, user); }
+    private Task a(string path, PermissionOptionsData permission) { return SaveSessionAsync(path, permission); }
+
+    // The entries of an answer, one reader a kind: each adds its entry to its list and raises its event.
+    private Task pW(string path) { return AddItemAsync(path); }
+    private Task ProcessSharesAsync(string path) { return AddItemAsync(path); }
+    private Task pI(string path) { return FetchItemAsync(path); }
+    private Task m(string path, bool notify) { return AddLinkAsync(path, notify); }
+    private Task ProcessLinkAsync(string path, bool notify) { return AddLinkAsync(path, notify); }
+    private Task pU(string path) { return AddUserAsync(path); }
+    private Task ProcessNotesAsync(string path) { return AddUserAsync(path); }
+    private Task pA(string path) { return AddPermissionAsync(path); }
+    private Task ProcessEntitiesAsync(string path) { return AddPermissionAsync(path); }
+
+    // The lists of an answer ("odata.count" entries under "value").
+    private Task ReadTokenAsync(string path) { return CollectItemPathsAsync(path); }
+    private Task WriteTokenAsync(string path) { return AccumulateItemPathsAsync(path); }
+    private Task ExchangeCodeAsync(string path) { return PageItemPathsAsync(path); }
+    private Task ClearTokenAsync(string path) { return BatchItemPathsAsync(path); }
+    private Task RefreshSessionAsync() { return CountPartialResultsAsync(); }
+
+    /// <summary>The ShareFile API's address: the setting CloudStorageShareFileURL (environment variable, else
+    /// appSettings key), else the account's "https://[SUBDOMAIN].sf-api.com/sf/v3".</summary>
+    private static string ServiceUrl() {
+      string setting = S3RestClient.Setting("CloudStorageShareFileURL");
+      return string.IsNullOrEmpty(setting) ? "https://[SUBDOMAIN].sf-api.com/sf/v3" : setting.TrimEnd('/');
+    }
+  }
+
+  /// <summary>ShareFile's share body writer: a number as text.</summary>
+  internal static class ShareBodyText {
+    public static void l(this ByteBuffer2 buffer, long number) { buffer.C(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+  }
+}
