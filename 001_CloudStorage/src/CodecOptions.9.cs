@@ -278,7 +278,7 @@ namespace CloudStorage
                 case 1:
                     try
                     {
-                        Z(trailer, "");
+                        Z(trailer, " crc32=");
                     }
                     catch (Exception)
                     {
@@ -287,7 +287,7 @@ namespace CloudStorage
                     break;
             }
 
-            As(trailer, "", fileCrc);
+            As(trailer, " crc32=", fileCrc);
         }
 
         internal async Task r(byte[] data, int count, Crc32 partCrc, Crc32 fileCrc)

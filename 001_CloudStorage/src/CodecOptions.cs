@@ -208,7 +208,7 @@ namespace CloudStorage
                 hmacKey = StringUtil2.GetBytes(aa);
                 if (hmacKey.Length > 2 && hmacKey[0] == '0' && (hmacKey[1] == 'x' || hmacKey[1] == 'X'))
                 {
-                    hmacKey = this.HexDecodeRange(hmacKey, 2, hmacKey.Length - 2);
+                    hmacKey = HexDecodeRange(hmacKey, 2, hmacKey.Length - 2);
                 }
             }
         }

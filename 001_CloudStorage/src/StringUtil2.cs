@@ -51,7 +51,8 @@ namespace CloudStorage {
 		public static string[] Split(string text, string separator) { return J(text, separator, false, false); }
 		public static string[] mf(string text, string separator) { return J(text, separator, false, false); }
 		public static long VD(string text) { return TextFormat.ParseLong(text); }
-		public static long VT(string text) { return TextFormat.ParseLong(text); }
+		/// <summary>Parses a hexadecimal number (a yEnc CRC); throws when it is not one.</summary>
+		public static long VT(string text) { return long.Parse((text ?? "").Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture); }
 		/// <summary>Parses a hexadecimal number (an XML "&#x41;" reference); throws when it is not one.</summary>
 		public static int Vn(string text) { return int.Parse((text ?? "").Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture); }
 		/// <summary>URL-decodes text.</summary>
@@ -119,7 +120,8 @@ namespace CloudStorage {
 		/// <summary>value in hex, 2*bytes digits wide.</summary>
 		public static string mk(int value, int bytes) { return value.ToString("x" + (bytes * 2)); }
 		/// <summary>value in hex, digits wide (upper case when upper).</summary>
-		public static string W(long value, int digits, bool upper) { return value.ToString((upper ? "X" : "x") + digits); }
+		/// <summary>value in hex, at least byteCount bytes (two digits each) long.</summary>
+		public static string W(long value, int byteCount, bool upper) { return value.ToString((upper ? "X" : "x") + byteCount * 2); }
 		public static string o(byte[] data) { return data == null ? "" : Convert.ToBase64String(data); }
 		public static byte[] Base64Encode(byte[] data) { return Encoding.ASCII.GetBytes(o(data)); }
 		/// <summary>Base64 (as ASCII bytes), broken into 64-char lines when lineBreaks.</summary>

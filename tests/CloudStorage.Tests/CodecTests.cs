@@ -1,0 +1,40 @@
+using System.IO;
+using System.Text;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // The codec as its callers drive it: the data and the format are set, then encode (mode 2) and
+  // decode (mode 1) run, synchronously and through the async machines.
+  public class CodecTests {
+    static string Text(bool ascii) {
+      var sb = new StringBuilder();
+      for (int i = 0; sb.Length < 4000; i++) sb.Append("Line " + i + (ascii ? ": " : ": caf\u00e9 \u65e5\u672c ") + "<a href=\"x?y=1&z=2\">50% + more</a>\r\n");
+      return sb.ToString();
+    }
+
+    // ISO-2022-JP (4) and UTF-7 (12) decode to one byte a char, so they take ASCII text (which 4 and the
+    // code-page transcoding 11 leave as it is here); uuencode (0)
+    // decodes into the file its header names.
+    [Theory]
+    [InlineData(0, false)] [InlineData(1, false)] [InlineData(2, false)] [InlineData(3, false)] [InlineData(4, true)]
+    [InlineData(5, false)] [InlineData(8, false)] [InlineData(9, false)] [InlineData(11, false)] [InlineData(12, true)]
+    [InlineData(13, false)] [InlineData(14, false)] [InlineData(16, false)]
+    public void EncodeThenDecodeGivesTheInputBack(int format, bool ascii) {
+      string text = Text(ascii);
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(format);
+        string file = Path.GetFullPath("codec" + format + async + ".txt");
+        if (format == 0) { File.Delete(file); codec.gwn = file; }
+        codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
+        if (async) codec.RunModeAsync(2).GetAwaiter().GetResult(); else codec.RunMode(2);
+        byte[] encoded = codec.GetInputBytes();
+        if (format != 4 && format != 11) Assert.NotEqual(text, Encoding.UTF8.GetString(encoded));
+        codec.SetInputBytes(encoded);
+        if (async) codec.RunModeAsync(1).GetAwaiter().GetResult(); else codec.RunMode(1);
+        Assert.Equal(text, Encoding.UTF8.GetString(format == 0 ? File.ReadAllBytes(file) : codec.GetOutputBytes()));
+        if (format == 0) File.Delete(file);
+      }
+    }
+  }
+}
