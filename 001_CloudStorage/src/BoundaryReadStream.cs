@@ -158,7 +158,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.Read(data, remaining, bufferLength - remaining);
+				int read = inner.m(data, remaining, bufferLength - remaining);
 				// Assigns streamOpen as a side effect; -1 from the inner stream closes it and adds
 				// no bytes.
 				if ((streamOpen = read != -1) == false)
@@ -217,7 +217,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.Read(data, remaining, size - remaining);
+				int read = inner.m(data, remaining, size - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;

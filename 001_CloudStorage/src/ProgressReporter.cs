@@ -1,0 +1,23 @@
+namespace CloudStorage {
+	/// <summary>
+	/// Hands a transfer's progress (percent) on to the component that hosts it (part AB, issue 17):
+	/// hosts that take progress implement IDecoderOwner.
+	/// </summary>
+	internal sealed class ProgressReporter {
+		private readonly IDecoderOwner host;
+		private readonly object config;
+		private int last = -1;
+
+		public ProgressReporter(object host, object config) {
+			this.host = host as IDecoderOwner;
+			this.config = config;
+		}
+
+		/// <summary>Reports a percentage; a repeat of the last one is not reported again.</summary>
+		public void mA(int percent) {
+			if (percent == last) return;
+			last = percent;
+			if (host != null) host.k(percent);
+		}
+	}
+}
