@@ -5,7 +5,7 @@ namespace CloudStorage {
     using System.Threading.Tasks;
     using CloudStorage;
 
-    internal sealed class Http2ClientSession {
+    internal sealed partial class Http2ClientSession {
 
 		private HttpRequestSender piIsoTransport = null;
         private HeaderTable iqLocalSettings = new HeaderTable();

@@ -40,7 +40,7 @@ namespace CloudStorage {
 		private bool frk;
 		private bool fpq;
 		private bool m;
-		private bool A;
+		protected internal bool A;
 		private bool L;
 		private bool calculateAuthorization = true;
 		private bool fpr;
@@ -174,7 +174,7 @@ namespace CloudStorage {
 		// Second names of the readable half's methods.
 		private string ew() { return GetRequestUrl(); }
 		private string LM(string statusLine) { return ParseStatusCode(statusLine); }
-		private string LO(string statusLine) { return ParseStatusMessage(statusLine); }
+		protected internal string LO(string statusLine) { return ParseStatusMessage(statusLine); }
 		private void K(string name, string value) { ProcessHeader(name, value); }
 		private void K(string url, string[] hostResult, string[] serverHostResult, string[] pathResult, string[] refererResult, string[] acceptResult, int[] portResult, bool redirect) {
 			ApplyRedirect(url, hostResult, serverHostResult, pathResult, refererResult, acceptResult, portResult, redirect);
@@ -205,39 +205,39 @@ namespace CloudStorage {
 		private Task W(IAuthMethod stream, string name, bool dispose) { return WriteStreamBodyAsync(stream, name, dispose); }
 		private Task<IAuthMethod> et() { return CompressPostDataAsync(); }
 		private Task<int> eQ() { return GetResponseLengthAsync(); }
-		private Task V(byte[] data, bool isLine) { return ProcessReceivedData(data, isLine); }
+		protected internal Task V(byte[] data, bool isLine) { return ProcessReceivedData(data, isLine); }
 		private Task i(int direction, long bytes, byte[] data) { return NotifyTransferAsync(direction, bytes, data); }
 		private Task FireTransferAsync(int direction, long bytes, byte[] data) { return NotifyTransferAsync(direction, bytes, data); }
 		private Task FireTransferChunkAsync(int direction, long bytes, byte[] buffer, int offset, int count) {
 			return NotifyTransferAsync(direction, bytes, StringUtil2.Copy(buffer, offset, count));
 		}
 		private Task WriteChunkAsync(int count, byte[] buffer) { return NotifyTransferAsync(1, byteCounter, buffer); }
-		private void t(string location, bool[] accept) { NotifyRedirect(location, accept); }
+		protected internal void t(string location, bool[] accept) { NotifyRedirect(location, accept); }
 		private void g(string url, bool redirect) { SetUrlInternal(url, redirect); }
 		private int ef() { return GetAuthScheme(); }
 		private string eh() { return GetReferrer(); }
 		private byte[] eS() { return GetResponseBody(); }
-		private string ek() { return GetContentType(); }
+		protected internal string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
 		protected internal void ig(int scheme) { SetAuthScheme(scheme); }
 		protected internal void GB(string value) { SetAuthorization(value); }
 		protected internal string dy() { return GetAuthorization(); }
-		private string er() { return GetUserAgent(); }
-		private void id(string value) { SetUserAgent(value); }
+		protected internal string er() { return GetUserAgent(); }
+		protected internal void id(string value) { SetUserAgent(value); }
 		private bool AQ() { return GetKeepAlive(); }
 		private void AA(bool value) { SetKeepAlive(value); }
-		private int tX() { return GetMaxRedirects(); }
-		private void iS(int value) { SetMaxRedirects(value); }
-		private int y() { return GetLogLevel(); }
-		private void y(int level) { SetLogLevel(level); }
+		protected internal int tX() { return GetMaxRedirects(); }
+		protected internal void iS(int value) { SetMaxRedirects(value); }
+		protected internal int y() { return GetLogLevel(); }
+		protected internal void y(int level) { SetLogLevel(level); }
 		protected internal string te() { return GetStatusLine(); }
 		protected internal string tL() { return GetEncodedBody(); }
 		protected internal byte[] tb() { return GetRawBody(); }
-		private string em() { return GetCookieHeader(); }
-		private void Lz(bool enabled) { EnableCookies(enabled); }
+		protected internal string em() { return GetCookieHeader(); }
+		protected internal void Lz(bool enabled) { EnableCookies(enabled); }
 		protected internal void iT(string message) { LogInfo(message); }
 		private void pp(string message, string category) { LogVerbose(message, category); }
-		private void pJ(string message, string category) { LogAt(3, message, category); }
+		protected internal void pJ(string message, string category) { LogAt(3, message, category); }
 		private void LogDetail(string message, string category) { LogAt(3, message, category); }
 		private void ConfigureRequest(System.Net.HttpWebRequest request) { ConfigureCertCallback(request); }
 		private void CheckRequestState(System.Net.HttpWebRequest request) { AbortIfRequested(request); }
@@ -257,18 +257,18 @@ namespace CloudStorage {
 		private void iM(bool value) { fpq = value; }
 		private bool ea() { return allowPersistence; }
 		private void iE(bool value) { allowPersistence = value; }
-		private string eZ() { return h; }
-		private void iV(string value) { h = value ?? ""; }
-		private string tC() { return fpm; }
-		private void ih(string value) { fpm = value ?? ""; }
+		protected internal string eZ() { return h; }
+		protected internal void iV(string value) { h = value ?? ""; }
+		protected internal string tC() { return fpm; }
+		protected internal void ih(string value) { fpm = value ?? ""; }
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
 		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>
 		protected internal void ir(string user) { referer = user ?? ""; }
 		/// <summary>The password.</summary>
 		protected internal void @in(string password) { acceptHeader = password ?? ""; }
-		private string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
-		private void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
+		protected internal string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
+		protected internal void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
 		private void @or(bool streaming) { uploadStreaming = streaming; }
 		private bool PreservesResponse() { return isResuming; }
 		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
@@ -291,7 +291,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>An error of the response phase goes to the Error event.</summary>
-		private void N(ApiException error) {
+		protected internal void N(ApiException error) {
 			if (error != null) FireError(error.U(), error.Y());
 		}
 		private void RecordError(ApiException error) { N(error); }
@@ -473,8 +473,13 @@ namespace CloudStorage {
 			if (error != null) D(error);
 		}
 
+		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
+		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }
+		/// <summary>A response event of the HTTP/2 session: 0 a header (name, value), 1 the status, 2 body bytes, 3 the end.</summary>
+		protected internal Task SendCommandAsync(int phase, object input) { return ProcessResponseEvent(phase, input); }
+
 		/// <summary>The upload stream (in place of AttachedFile).</summary>
-		private async Task l(IAuthMethod source) { ggq = source; }
+		protected internal async Task l(IAuthMethod source) { ggq = source; }
 		protected internal Task K(IAuthMethod source) { return l(source); }
 		protected internal void Y(IAuthMethod source) { ggq = source; }
 		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
@@ -499,7 +504,7 @@ namespace CloudStorage {
 		protected internal new long b() { return lastTransferred; }
 
 		/// <summary>Prepares a request: the counters, the authorization and the connection target (SendHeadersAsync).</summary>
-		private Task T(string method) { return SendHeadersAsync(method); }
+		protected internal Task T(string method) { return SendHeadersAsync(method); }
 
 		/// <summary>SpnegoSecurityData = kerberos: the internal Kerberos client makes the Negotiate token.</summary>
 		private async Task<string> tS() {
