@@ -115,28 +115,98 @@ namespace CloudStorage {
 		public string Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
 	}
 
-	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests.</summary>
+	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests. The token
+	/// exchange runs through an OAuthClient (authorization code, refresh token, client credentials ...).</summary>
 	internal sealed class OAuthAuthorizer {
+		private readonly OAuthClient client;
+		private readonly TransferBase owner;
+		private readonly OAuthConfig config = new OAuthConfig();
+		private bool automaticRefresh = true;
+		private long obtainedAt;
+
 		public OAuthAuthorizer(object owner, object config, TransferBase client) {
-			// body: part AH (issue 17)
+			this.owner = client;
+			this.client = new OAuthClient(owner, config);
 		}
 
-		/// <summary>Sets the client id, secret and token URL.</summary>
-		public void g(string clientId, string clientSecret, string url) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetAuthorizationValue() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetUserId() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public OAuthConfig H() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool IsExpired() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Sets the service's authorization URL, token URL and scope.</summary>
+		public void g(string authUrl, string tokenUrl, string scope) {
+			client.SetServerAuthUrl(authUrl);
+			client.SetServerTokenUrl(tokenUrl);
+			client.SetAuthorizationScope(scope);
+		}
+		/// <summary>The Authorization header value ("" without a token).</summary>
+		public string GetAuthorizationValue() {
+			string token = client.GetAccessToken();
+			return token.Length == 0 ? "" : "Bearer " + token;
+		}
+		/// <summary>The user (client id) the token was issued to.</summary>
+		public string GetUserId() { return client.GetClientId(); }
+		/// <summary>The OAuth settings and tokens, for the public component.</summary>
+		public OAuthConfig H() {
+			config.ClientId = client.GetClientId();
+			config.ClientSecret = client.GetClientSecret();
+			config.ServerAuthUrl = client.GetServerAuthUrl();
+			config.ServerTokenUrl = client.GetServerTokenUrl();
+			config.AuthorizationScope = client.GetAuthorizationScope();
+			config.ReturnUrl = client.GetReturnUrl();
+			config.GrantType = client.GetGrantType();
+			config.ClientProfile = client.GetClientProfile();
+			config.AccessToken = client.GetAccessToken();
+			config.RefreshToken = client.GetRefreshToken();
+			config.ExpiresIn = client.GetAccessTokenExpiration();
+			config.AutomaticRefresh = automaticRefresh;
+			return config;
+		}
+		/// <summary>True when the token's lifetime is known and has passed (refresh at 90% of it).</summary>
+		public bool IsExpired() {
+			long lifetime = client.GetAccessTokenExpiration();
+			if (client.GetAccessToken().Length == 0) return true;
+			if (lifetime <= 0 || obtainedAt == 0) return false;
+			return MonotonicClock.v() >= obtainedAt + lifetime * 900;
+		}
 		/// <summary>The token is still valid (ItemSyncClient refreshes when it is not).</summary>
 		public bool I() { return !IsExpired(); }
-		public bool IsEnabled() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>OAuth is in use: a token, or a client that can get one, and automatic refresh on.</summary>
+		public bool IsEnabled() {
+			return automaticRefresh && (client.GetAccessToken().Length > 0 || client.GetRefreshToken().Length > 0 || client.GetClientId().Length > 0);
+		}
 		public bool x() { return IsEnabled(); }
 		/// <summary>The authorization value (the callers use it where the others call GetAuthorizationValue).</summary>
 		public string M() { return GetAuthorizationValue(); }
 		/// <summary>True when the config request is one of the OAuth settings.</summary>
-		public bool r(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> p(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task RefreshAsync(bool force) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public bool r(CommandRequest request) { return request.n().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
+		/// <summary>An OAuth setting: the client's own names, the rest handed to the OAuth client without the prefix.</summary>
+		public async Task<string> p(CommandRequest request) {
+			string name = request.n();
+			bool query = request.a();
+			string value = request.U();
+			switch (name.ToLowerInvariant()) {
+				case "oauthclientid": if (query) return client.GetClientId(); client.SetClientId(value); return "";
+				case "oauthclientsecret": if (query) return client.GetClientSecret(); client.SetClientSecret(value); return "";
+				case "oauthserverauthurl": if (query) return client.GetServerAuthUrl(); client.SetServerAuthUrl(value); return "";
+				case "oauthservertokenurl": if (query) return client.GetServerTokenUrl(); client.SetServerTokenUrl(value); return "";
+				case "oauthauthorizationscope": if (query) return client.GetAuthorizationScope(); client.SetAuthorizationScope(value); return "";
+				case "oauthreturnurl": if (query) return client.GetReturnUrl(); client.SetReturnUrl(value); return "";
+				case "oauthauthorizationcode": if (query) return client.GetAuthorizationCode(); client.SetAuthorizationCode(value); return "";
+				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.v(); return "";
+				case "oauthrefreshtoken": if (query) return client.GetRefreshToken(); client.SetRefreshToken(value); return "";
+				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.J()); return "";
+				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.J()); return "";
+				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.T(); return "";
+				case "loglevel": return await client.J(name + (query ? "" : "=" + value));
+			}
+			string inner = name.Substring(5);
+			return await client.J(query ? inner : inner + "=" + value);
+		}
+		/// <summary>Gets a token (refresh token, authorization code or the grant of the client's profile) when
+		/// there is none, it has expired, or force is set.</summary>
+		public async Task RefreshAsync(bool force) {
+			if (!force && !IsExpired()) return;
+			if (force && client.GetRefreshToken().Length > 0) client.SetAccessToken("");
+			await client.GetAuthorizationAsync();
+			obtainedAt = MonotonicClock.v();
+		}
 		public Task v(bool force) { return RefreshAsync(force); }
 	}
 }

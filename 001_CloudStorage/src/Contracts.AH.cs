@@ -150,8 +150,20 @@ namespace CloudStorage {
 		void FireResourceList(string name, string path, int type, long size, long accessTime, long modificationTime, string owner, string group, string permission, int replication);
 	}
 
-	/// <summary>The OAuth result handed to the public component (members: part AH).</summary>
+	/// <summary>The OAuth settings and tokens of a service client, handed to the public component.</summary>
 	internal sealed class OAuthConfig {
+		public string ClientId = "";
+		public string ClientSecret = "";
+		public string ServerAuthUrl = "";
+		public string ServerTokenUrl = "";
+		public string AuthorizationScope = "";
+		public string ReturnUrl = "";
+		public int GrantType;
+		public int ClientProfile;
+		public string AccessToken = "";
+		public string RefreshToken = "";
+		public long ExpiresIn;
+		public bool AutomaticRefresh;
 	}
 
 	/// <summary>Splits text into parts at a delimiter (header lines, value lists).</summary>

@@ -239,7 +239,7 @@ namespace CloudStorage {
 			c = (int)Math.Min(int.MaxValue, tokenLifetime);
 		}
 		private long pC() { return tokenLifetime; }
-		private long GetAccessTokenExpiration() { return tokenLifetime; }
+		public long GetAccessTokenExpiration() { return tokenLifetime; }
 		private new string C() { return hdm; }
 		private string GetAuthorizationTokenType() { return hdz == 0 ? "Bearer" : "Unknown"; }
 		private void SetAuthorizationTokenType(string value) { n(value); }
