@@ -10,75 +10,181 @@ namespace CloudStorage {
 		protected ClientBase(object owner, object config) : base(owner, config) {
 		}
 
-		// TransferBase's abstract steps, shared by the JSON clients.
-		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task ReportErrorAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task SendBodyAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>The JSON reader of the last response body.</summary>
+		protected internal readonly XmlReader ResponseJson = new XmlReader();
+		/// <summary>The JSON writer of the next request body.</summary>
+		protected internal readonly JsonTextWriter RequestJson = new JsonTextWriter();
+		private string accessToken = "";
+		private int authMechanism;
+
+		// TransferBase's abstract steps, shared by the JSON clients: a request goes out through WriteBytesAsync,
+		// an error body through HandleRemoteErrorAsync, and a response body through ParseResponseAsync.
+		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { return WriteBytesAsync(command, expectedCode, data, length, flag); }
+		protected internal override Task ReportErrorAsync(TextBuffer2 body) { return HandleRemoteErrorAsync(body); }
+		protected internal override Task SendBodyAsync(TextBuffer2 body) { return ParseResponseAsync(body); }
 
 		// Steps that the clients override.
-		protected internal virtual Task ApplyQueryAsync(TextBuffer2 query) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task AuthorizeAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task ConnectAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string dy() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void GB(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string GetAccessToken() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void SetAccessToken(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual int GetAuthMechanism() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> GetConfigValueAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task HandleRemoteErrorAsync(TextBuffer2 response) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task ParseResponseAsync(TextBuffer2 response) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task ReinitializeAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void Reset() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Appends the query parameters (AdditionalHeaders) to a URL.</summary>
+		protected internal virtual Task ApplyQueryAsync(TextBuffer2 query) {
+			for (int index = 0; index < AdditionalHeaders.Count; index++) {
+				QueryParam param = (QueryParam)AdditionalHeaders[index];
+				query.r(query.K().IndexOf('?') < 0 ? '?' : '&');
+				query.eO(param.x());
+				query.r('=');
+				query.eO(param.I());
+			}
+			return Task.FromResult(0);
+		}
+		/// <summary>Makes the access token the request's Bearer authorization.</summary>
+		public virtual Task AuthorizeAsync() {
+			if (accessToken.Length > 0) GB("Bearer " + accessToken);
+			return Task.FromResult(0);
+		}
+		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
+		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
+		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
+			chunk.I(tb());
+			return Task.FromResult(0);
+		}
+		public virtual new string dy() { return base.dy(); }
+		/// <summary>A GET of the URL in request, the body read into the JSON reader.</summary>
+		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.K(), 1, ""); }
+		/// <summary>The client's config level; the rest goes to the transfer settings.</summary>
+		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
+		public virtual new void GB(string value) { base.GB(value); }
+		public virtual string GetAccessToken() { return accessToken; }
+		public virtual void SetAccessToken(string value) { accessToken = value ?? ""; }
+		public virtual int GetAuthMechanism() { return authMechanism; }
+		protected internal virtual Task<string> GetConfigValueAsync(CommandRequest request) { return ExecuteRequestAsync(request); }
+		/// <summary>An error response: its JSON message (error.message, message, error_description or error) as error 600.</summary>
+		protected internal virtual async Task HandleRemoteErrorAsync(TextBuffer2 response) {
+			string text = response.K();
+			string message = text;
+			try {
+				await ResponseJson.cM(text);
+				foreach (string path in new[] { "/json/error/message", "/json/message", "/json/error_description", "/json/error_summary", "/json/error" }) {
+					if (ResponseJson.cU(path)) {
+						ResponseJson.cY(path);
+						message = ResponseJson.GetXText();
+						break;
+					}
+				}
+			} catch (ApiException) {
+			}
+			throw new ApiException(600, "Server Error: " + message);
+		}
+		/// <summary>A JSON response body goes into the reader; any other body leaves it empty.</summary>
+		protected internal virtual async Task ParseResponseAsync(TextBuffer2 response) {
+			string text = response.K().Trim();
+			ResponseJson.r();
+			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.cM(text);
+		}
+		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { return GetConfigValueAsync(request); }
+		public virtual Task ReinitializeAsync() {
+			ResetState();
+			return Task.FromResult(0);
+		}
+		protected internal virtual void Reset() {
+			ResetRequestState();
+			ResetJsonWriter();
+			ResponseJson.r();
+		}
 		/// <summary>The clients override a protected ResetState; HttpRequestSender's public one stays as it is.</summary>
-		protected internal new virtual void ResetState() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetTransfer() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetTransferState() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task UploadChunkAsync(ByteBuffer2 chunk, long offset) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		protected internal new virtual void ResetState() {
+			Reset();
+			accessToken = "";
+		}
+		protected internal virtual void ResetTransfer() { EndProgress(); }
+		protected internal virtual void ResetTransferState() {
+			ResetTransfer();
+			StartByte = 0;
+		}
+		/// <summary>Sends a chunk of an upload to the current URL (PUT).</summary>
+		protected internal virtual Task UploadChunkAsync(ByteBuffer2 chunk, long offset) { return WriteChunkAsync(chunk, offset); }
+		protected internal virtual Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) {
+			byte[] data = new byte[count];
+			Buffer.BlockCopy(buffer, offset, data, 0, count);
+			return WriteBytesAsync(path, 5, data, count, isLast);
+		}
+		/// <summary>One request: URL, body bytes (length -1: all), then the send with the error and body steps.</summary>
+		protected internal virtual async Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) {
+			if (data == null) data = CharsetHolder.awa;
+			if (length < 0 || length > data.Length) length = data.Length;
+			byte[] body = new byte[length];
+			Buffer.BlockCopy(data, 0, body, 0, length);
+			LW(url);
+			LF(body);
+			await SendWithRetryAsync(method, retry);
+		}
+		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.b(), chunk.r(), true); }
 
 		// Shared helpers that the clients call.
-		public void @in(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task AuthorizeAccountAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int C() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ClearError() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		/// <summary>Writes a JSON property of a type.</summary>
-		public Task f(string name, string value, int type) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public new void @in(string value) { base.@in(value); }
+		/// <summary>Authorizes the account (AuthorizeAsync).</summary>
+		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
+		/// <summary>The number of children of the selected JSON node.</summary>
+		public new int C() { return ResponseJson.Lm(); }
+		public void ClearError() { D(null); }
+		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
+		public Task f(string name, string value, int type) {
+			if (type == 1) RequestJson.Raw(name, value);
+			else if (type != 2 || !string.IsNullOrEmpty(value)) RequestJson.String(name, value);
+			return Task.FromResult(0);
+		}
 		/// <summary>Writes a JSON number property.</summary>
-		public Task f(string name, long value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> G(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GN(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetResponseText() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task f(string name, long value) {
+			RequestJson.Number(name, value);
+			return Task.FromResult(0);
+		}
+		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
+		/// <summary>The Content-Type of the request body.</summary>
+		public void GN(string value) { LX(value); }
+		public string GetResponseText() { return awn.Y(tb()); }
 		/// <summary>Writes a JSON string property.</summary>
-		public Task i(string name, string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task i(string name, string value) {
+			RequestJson.String(name, value);
+			return Task.FromResult(0);
+		}
 		/// <summary>The value at the selected JSON path.</summary>
-		public string I() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ih(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ir(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void K() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LW(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LX(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void m(string name, object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public string I() { return ResponseJson.GetXText(); }
+		public new void ih(string value) { base.ih(value); }
+		public new void ir(string value) { base.ir(value); }
+		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
+		public new void K() {
+			ResetRequestState();
+			ResetJsonWriter();
+		}
+		public new void LW(string value) { base.LW(value); }
+		public new void LX(string value) { base.LX(value); }
+		/// <summary>Writes a JSON property whose value is a number or a boolean.</summary>
+		public Task m(string name, object value) {
+			if (value is bool) RequestJson.Boolean(name, (bool)value);
+			else RequestJson.Raw(name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			return Task.FromResult(0);
+		}
 		/// <summary>Writes a JSON bool property.</summary>
-		public Task R(string name, bool value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string ReadStringValue() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ResetJsonWriter() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ResetRequest() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool S() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void SelectPath(string path) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> SendRequestBodyAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task R(string name, bool value) {
+			RequestJson.Boolean(name, value);
+			return Task.FromResult(0);
+		}
+		public string ReadStringValue() { return I(); }
+		public void ResetJsonWriter() { RequestJson.Reset(); }
+		public void ResetRequest() { ResetRequestState(); }
+		/// <summary>The selected JSON value is true.</summary>
+		public new bool S() { return StringUtil2.my(I(), "true"); }
+		public void SelectPath(string path) { ResponseJson.cY(path); }
+		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
-		public bool ShouldReadBody() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task StartAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void v(string path) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task WriteStringPropertyAsync(string name, object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>A body is read for every request but HEAD.</summary>
+		public bool ShouldReadBody() { return GetState() != 3; }
+		public Task StartAsync() { return ConnectAsync(); }
+		public void v(string path) { SelectPath(path); }
+		public Task WriteStringPropertyAsync(string name, object value) { return i(name, value == null ? "" : value.ToString()); }
 		/// <summary>The number value at the selected JSON path.</summary>
-		public long Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public long Z() {
+			long value;
+			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
+		}
 	}
 
 	/// <summary>Base of the XML service clients (Azure Blob, Azure File).</summary>
