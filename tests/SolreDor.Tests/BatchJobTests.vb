@@ -14,14 +14,18 @@ Public Class BatchJobTests
     ''' watched) and audits to MariaDB; the program's INI and the profile INIs are removed after.
     ''' </summary>
     Private Shared Sub Isolated(profiles As String(), body As Action)
-        Dim conn As String = indexConnString, ini As String = DefaultiniFile
-        indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & Path.Combine(WorkerJobTests.NewFolder(), "settings.mdb") & "; User Id=; Password="
+        ' a fresh settings file where the main window's load looks for it (frmMain.4), the one in use kept aside
+        Dim conn As String = indexConnString, ini As String = DefaultiniFile, db As String = App_Path() & "EldaDorComposer.mdb"
+        If File.Exists(db) Then File.Move(db, db & ".kept")
+        indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & db & "; User Id=; Password="
         WorkerJobTests.UseMariaDBAudit()
         Directory.CreateDirectory(App_Path() & "settings")
         Try
             OnSta(body)
         Finally
             indexConnString = conn : DefaultiniFile = ini
+            File.Delete(db)
+            If File.Exists(db & ".kept") Then File.Move(db & ".kept", db)
             For Each p As String In profiles
                 File.Delete(App_Path() & "settings\" & p & ".ini")
             Next
