@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 // still throw are filled by part AH.
 namespace CloudStorage {
 	/// <summary>Base of the JSON service clients (B2, Google Drive, OneDrive, Dropbox, ShareFile, Box, HDFS).</summary>
-	internal abstract class ClientBase : TransferBase {
+	internal abstract partial class ClientBase : TransferBase {
 		protected ClientBase(object owner, object config) : base(owner, config) {
 		}
 
@@ -139,7 +139,8 @@ namespace CloudStorage {
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
-		public string GetResponseText() { return awn.Y(tb()); }
+		/// <summary>The text of the selected JSON value (ItemSyncClient reads ids and URIs with it).</summary>
+		public string GetResponseText() { return I(); }
 		/// <summary>Writes a JSON string property.</summary>
 		public Task i(string name, string value) {
 			RequestJson.String(name, value);

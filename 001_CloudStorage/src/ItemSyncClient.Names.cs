@@ -23,11 +23,11 @@ namespace CloudStorage {
     private TextBuffer2 etn { get { return uploadId; } }
     private TextBuffer2 etq { get { return label; } }
     private TextBuffer2 folderName { get { return label; } }
-    private TextBuffer2 y { get { return folderId2; } }
+    private new TextBuffer2 y { get { return folderId2; } }
     private TextBuffer2 firstName { get { return folderId2; } }
     private TextBuffer2 etl { get { return emailAddress2; } }
     private TextBuffer2 lastName { get { return emailAddress2; } }
-    private TextBuffer2 V { get { return sessionToken; } }
+    private new TextBuffer2 V { get { return sessionToken; } }
     private TextBuffer2 company { get { return sessionToken; } }
     private TextBuffer2 jx { get { return resolvedPath; } }
     private TextBuffer2 ics { get { return ExtraBuffer; } }
@@ -86,6 +86,59 @@ namespace CloudStorage {
     private Task ClearTokenAsync(string path) { return BatchItemPathsAsync(path); }
     private Task RefreshSessionAsync() { return CountPartialResultsAsync(); }
 
+    // Request and answer steps of SendRequestAsync and the upload.
+    private TextDecoder textEncoder { get { return awn; } }
+    private JsonTextWriter jsonWriter { get { return RequestJson; } }
+    private readonly JsonErrorReader jsonReader = new JsonErrorReader();
+    private void SetRequestBody(byte[] body) { LF(body); }
+    private void SetCustomMethod(string method) { iC(method); }
+    private void ReadResponseBody(TextBuffer2 body) { ReadBodyText(body); }
+    private string GetResponseContentType() { return GetHeaderValue("Content-Type"); }
+    private Task SendDeleteAsync(string url) { return DeleteAsync(url); }
+    private Task SendHeadAsync(string url) { return HeadAsync(url); }
+    private Task WritePropertyAsync(string name, string value) { return WriteStringPropertyAsync(name, value); }
+    private void K(string algorithm, string file, ByteBuffer2 data, ByteBuffer2 fallback, bool closeStream, bool hex, TextBuffer2 output) { ComputeFileHash(algorithm, file, data, fallback, closeStream, hex, output); }
+    private void SetTransferSize(long length) { BeginProgress(length); }
+    /// <summary>A custom request's answer (SendRequest) is kept for its caller; the others are dropped once read.</summary>
+    private bool keepResponse { get { return customMethod.W() > 0; } }
+    private void ResetResponse() { FlushBuffer(); }
+    private void FinishRequest() { LogTransfer(); }
+
+    /// <summary>Selects the answer's value at key; false when the answer has none.</summary>
+    private Task<bool> TryReadAsync(string key) {
+      if (!ResponseJson.cU(key)) return Task.FromResult(false);
+      ResponseJson.cY(key);
+      return Task.FromResult(true);
+    }
+
+    /// <summary>Reads the file to upload (path, else the upload stream) into the upload buffer; false when there
+    /// is neither.</summary>
+    private async Task<bool> LoadFileAsync(string path) {
+      if (W(path) > 0) {
+        bodyBuffer.I(System.IO.File.ReadAllBytes(path));
+        return true;
+      }
+      if (UploadStream == null) return false;
+      System.IO.MemoryStream copy = new System.IO.MemoryStream();
+      await ((System.IO.Stream)UploadStream).CopyToAsync(copy);
+      bodyBuffer.I(copy.ToArray());
+      return true;
+    }
+
+    /// <summary>Reads a JSON error answer (its code and message).</summary>
+    private sealed class JsonErrorReader {
+      private readonly XmlReader reader = new XmlReader();
+      private string input = "";
+      private bool selected;
+      public void SetInput(string text) { input = text ?? ""; }
+      public Task ParseAsync() { return reader.cM(input); }
+      public void SetXPath(string path) {
+        selected = reader.cU(path);
+        if (selected) reader.cY(path);
+      }
+      public string GetXText() { return selected ? reader.GetXText() : ""; }
+    }
+
     /// <summary>The ShareFile API's address: the setting CloudStorageShareFileURL (environment variable, else
     /// appSettings key), else the account's "https://[SUBDOMAIN].sf-api.com/sf/v3".</summary>
     private static string ServiceUrl() {
@@ -94,8 +147,24 @@ namespace CloudStorage {
     }
   }
 
-  /// <summary>ShareFile's share body writer: a number as text.</summary>
-  internal static class ShareBodyText {
+  /// <summary>The names under which ItemSyncClient reaches the request writers and the HTTP sender.</summary>
+  internal static class ShareFileRequests {
+    /// <summary>Appends a number as text.</summary>
     public static void l(this ByteBuffer2 buffer, long number) { buffer.C(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+    public static byte[] Encode(this TextDecoder charset, string text) { return charset.o(text); }
+    public static Task BeginObjectAsync(this JsonTextWriter writer) {
+      writer.StartObject(null);
+      return Task.FromResult(0);
+    }
+    public static Task EndObjectAsync(this JsonTextWriter writer) {
+      writer.EndObject();
+      return Task.FromResult(0);
+    }
+    public static Task SendGetAsync(this HttpRequestSender sender, string url) { return sender.GetAsync(url); }
+    public static Task SendPutAsync(this HttpRequestSender sender, string url) { return sender.PutAsync(url); }
+    public static Task SendPostAsync(this HttpRequestSender sender, string url) {
+      sender.SetUrl(url);
+      return sender.PostAsync();
+    }
   }
 }
