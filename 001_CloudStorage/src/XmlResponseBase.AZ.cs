@@ -23,7 +23,7 @@ namespace CloudStorage {
 		public Task<bool> SelectNodeAsync(string path) { return Task.FromResult(iev.Select(path)); }
 		public Task<bool> SelectNodeAsync(string path, int index, string subPath) { return Task.FromResult(iev.Select(path + "/[" + index + "]" + subPath)); }
 		/// <summary>Selects path, false when absent.</summary>
-		public Task<bool> T(string path) { return Task.FromResult(iev.Select(path)); }
+		public new Task<bool> T(string path) { return Task.FromResult(iev.Select(path)); }
 		/// <summary>Selects basePath followed by subPath, false when absent.</summary>
 		public Task<bool> n(string basePath, string subPath) { return Task.FromResult(iev.Select(basePath + subPath)); }
 		/// <summary>The path of the selected element.</summary>
@@ -39,10 +39,6 @@ namespace CloudStorage {
 		public new bool v() { return string.Equals(iev.Text().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
 		/// <summary>Compares the first count characters of two texts (0 when they match).</summary>
 		protected internal int l(string a, string b, int count) { return string.Compare(a ?? "", 0, b ?? "", 0, count, StringComparison.Ordinal); }
-		/// <summary>The reason phrase of a status line.</summary>
-		protected internal string LO(string statusLine) { return ParseStatusMessage(statusLine); }
-		/// <summary>The answer's headers.</summary>
-		protected internal ObjectList2 tw() { return GetResponseHeaders(); }
 		/// <summary>The request body: count bytes of buffer from offset.</summary>
 		protected internal void x(byte[] buffer, int offset, int count) {
 			byte[] body = new byte[Math.Max(0, count)];
