@@ -255,6 +255,82 @@ namespace CloudStorage {
       }
     }
 
+    // The calls and settings of the public Azureblob component that BlobContainerClient.2-.5 do not hold.
+    internal string GetContainerMarker() { return resourceName.K(); }
+    internal void SetContainerMarker(string value) { resourceName.S(value); }
+    internal string GetLeaseId() { return leaseId.K(); }
+    internal void SetLeaseId(string value) { leaseId.S(value); }
+    /// <summary>One page of the account's containers (ContainerMarker continues a listing).</summary>
+    internal Task ListContainersPageAsync() { return ListContainersAsync(); }
+
+    /// <summary>Creates a container (PUT ?restype=container), with the metadata that is set.</summary>
+    internal async Task CreateContainerAsync(string containerName) {
+      ThrowIfEmpty(containerName, "Container must be specified when calling this method.", true);
+      TextBuffer2 uri = new TextBuffer2();
+      BuildBlobUri(containerName, "", uri);
+      AddHeader("restype", "container");
+      WriteMetadataHeaders(requestHeaders);
+      await ((TransferBase)this).SendCommandAsync(uri.K(), 5, "");
+    }
+
+    /// <summary>Deletes a container (DELETE ?restype=container).</summary>
+    internal async Task DeleteContainerAsync(string containerName) {
+      ThrowIfEmpty(containerName, "Container must be specified when calling this method.", true);
+      TextBuffer2 uri = new TextBuffer2();
+      BuildBlobUri(containerName, "", uri);
+      AddHeader("restype", "container");
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      await ((TransferBase)this).SendCommandAsync(uri.K(), 6, "");
+    }
+
+    /// <summary>Uploads a block blob in one request: the local file when one is set, else the blob data.</summary>
+    internal async Task PutBlobAsync(string blobName) {
+      EnsureContainerSet();
+      ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
+      TextBuffer2 uri = new TextBuffer2();
+      BuildBlobUri(blobPath.K(), blobName, uri);
+      ((TransferBase)this).AddRequestHeader("x-ms-blob-type", "BlockBlob");
+      AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.K());
+      AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.K());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      WriteMetadataHeaders(requestHeaders);
+      await D(uri.K(), true);
+    }
+
+    /// <summary>Downloads a blob to the local file when one is set, else into the blob data; its properties are read
+    /// from the answer's headers.</summary>
+    internal async Task GetBlobAsync(string blobName) {
+      EnsureContainerSet();
+      ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
+      TextBuffer2 uri = new TextBuffer2();
+      BuildBlobUri(blobPath.K(), blobName, uri);
+      AddHeaderIfValue("snapshot", snapshotId.K());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      contentBytes.l();
+      BeginTransfer(true);
+      try {
+        await ((TransferBase)this).SendRequestAsync2(uri.K(), 1, "", false);
+        await StartUploadAsync(contentBytes, true);
+      } finally {
+        FinishTransfer();
+      }
+      RequestContext properties = new RequestContext();
+      ReadBlobProperties(blobName, snapshotId.K(), properties);
+      blobs.Clear();
+      blobs.Add(properties);
+    }
+
+    /// <summary>Deletes a blob (DELETE), or the snapshot that is set.</summary>
+    internal async Task DeleteBlobAsync(string blobName) {
+      EnsureContainerSet();
+      ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
+      TextBuffer2 uri = new TextBuffer2();
+      BuildBlobUri(blobPath.K(), blobName, uri);
+      AddHeaderIfValue("snapshot", snapshotId.K());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      await ((TransferBase)this).SendCommandAsync(uri.K(), 6, "");
+    }
+
     private sealed partial class ContainerListMachine {
       // Locals.
       private TextBuffer2 buffer;

@@ -1,0 +1,56 @@
+namespace CloudStorage {
+  /// <summary>
+  /// The Azure Blob client as the public Azureblob component reaches it (its obj): the component's short names for
+  /// the client's settings and lists. They stand here, not on BlobContainerClient, because several of them (C, I, q,
+  /// v, Z, U) are also XmlResponseBase's names for reading an answer, which the client's own code calls.
+  /// </summary>
+  internal sealed class AzureBlobClient : BlobContainerClient {
+    private object syncRoot;
+
+    public AzureBlobClient(object owner, object config) : base(owner, config) {
+    }
+
+    public void w(object value) { syncRoot = value; }
+    public object E() { return syncRoot; }
+    public string AR() { return GetLocalHost(); }
+    public void E(string value) { SetLocalHost(value); }
+    public bool eP() { return IsIdle(); }
+
+    /// <summary>AccessKey.</summary>
+    public new string v() { return GetAccountName(); }
+    public new void J(string value) { SetAccountName(value); }
+    /// <summary>Account.</summary>
+    public new string S() { return GetAccountHost(); }
+    public new void p(string value) { SetAccountHost(value); }
+    /// <summary>Authorization.</summary>
+    public new string q() { return GetCopySource(); }
+    public new void q(string value) { SetCopySource(value); }
+    /// <summary>BlobData.</summary>
+    public new byte[] C() { return GetContentBytes(); }
+    public void e(byte[] value) { SetContentBytes(value); }
+    /// <summary>BlobDelimiter.</summary>
+    public string T() { return GetDestinationPath(); }
+    public new void W(string value) { SetDestinationPath(value); }
+    /// <summary>BlobMarker.</summary>
+    public new string b() { return GetSourceName(); }
+    public new void U(string value) { SetSourceName(value); }
+    /// <summary>Container.</summary>
+    public new string Z() { return GetBlobPath(); }
+    public new void I(string value) { SetBlobPath(value); }
+    /// <summary>ContainerMarker.</summary>
+    public string mm() { return GetContainerMarker(); }
+    public void S(string value) { SetContainerMarker(value); }
+    /// <summary>LeaseId.</summary>
+    public string mO() { return GetLeaseId(); }
+    public void r(string value) { SetLeaseId(value); }
+
+    /// <summary>AccessPolicies, Blobs, Blocks, Containers, Metadata.</summary>
+    public new ObjectList2 H() { return GetSignedIdentifiers(); }
+    public ObjectList2 p() { return GetMetadata(); }
+    public new ObjectList2 I() { return GetBlockList(); }
+    public ObjectList2 mg() { return GetTags(); }
+    public ObjectList2 mj() { return GetRequestHeaders(); }
+    /// <summary>OAuth.</summary>
+    public OAuthConfig mN() { return GetRequestRunner(); }
+  }
+}
