@@ -2,7 +2,7 @@ using System;
 #pragma warning disable 0219, 0109, 1591
 namespace CloudStorage {
 using System.Threading.Tasks;
-internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
  public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] interrupt) {
   if (eventListener != null)
     eventListener.FireFragmentComplete(fragment, fragmentCount, interrupt);

@@ -8,7 +8,7 @@ using System.Threading.Tasks;
 #endregion
 
 namespace CloudStorage {
-	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
 		#region Dependencies
 
 		private async Task ListFolderAsync(string folderId)

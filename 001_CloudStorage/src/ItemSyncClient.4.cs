@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage
 {
-  internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+  internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
   {
     /// <summary>
     /// Parses a CloudStorage list item from the json response

@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 using System.Security;
 
 namespace CloudStorage {
-	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
 		#region Methods (2) 
 
 			// Public Methods (2) 

@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage
 {
-    internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+    internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
     {
         /// <summary>
         /// Builds the request body for the operation picked by index, then hands it to

@@ -5,7 +5,7 @@ namespace CloudStorage
 	using System;
 	using System.Threading.Tasks;
 
-	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient{
+	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient{
 #pragma warning restore 1591
 		/// <summary>
 		/// Sends the request, then reads this operation's reply; operation numbers without a case

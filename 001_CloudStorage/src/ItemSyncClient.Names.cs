@@ -10,7 +10,7 @@ namespace CloudStorage {
   /// folder's name (etq/folderName) are folderId2, emailAddress2, sessionToken and label. Each command's answer is
   /// read by the list readers below (pW/pI items, m links, pU users, pA permissions).
   /// </summary>
-  internal sealed partial class ItemSyncClient {
+  internal partial class ItemSyncClient {
     private int permissionIndex;
 
     private ObjectList2 est { get { return shareItems; } }
@@ -137,6 +137,50 @@ namespace CloudStorage {
         if (selected) reader.cY(path);
       }
       public string GetXText() { return selected ? reader.GetXText() : ""; }
+    }
+
+    // The calls of the public Sharefile component that ItemSyncClient.2-.7 do not hold.
+    /// <summary>Lists a folder's items (GET Items(id)/Children): Items and ItemList.</summary>
+    internal async Task ListItemsAsync(string folderId) {
+      pd();
+      if (folderId == null) throw new ApiException(202, "Folder id can not be null when calling this method.");
+      itemId.S(folderId);
+      await ExecuteCommandAsync(6);
+    }
+
+    /// <summary>Reads one item (GET Items(id)): Items and ItemList.</summary>
+    internal async Task GetItemInfoAsync(string id) {
+      pd();
+      jy(id, "Item id must be set before calling this method.");
+      itemId.S(id);
+      itemPath.D();
+      await ExecuteCommandAsync(5);
+    }
+
+    /// <summary>Uploads the local file (or the upload data) into a folder as fileName; returns the new item's id.</summary>
+    internal Task<string> UploadFileAsync(string fileName, string folderId) { return CreateFileAsync(fileName, folderId); }
+
+    /// <summary>Downloads a file item (GET Items(id)/Download) to the local file, else into the item data.</summary>
+    internal async Task DownloadFileAsync(string id) {
+      pd();
+      jy(id, "Item id must be set before calling this method.");
+      itemId.S(id);
+      bodyBuffer.l();
+      BeginTransfer(true);
+      try {
+        await ExecuteCommandAsync(9);
+        await StartUploadAsync(bodyBuffer, true);
+      } finally {
+        FinishTransfer();
+      }
+    }
+
+    /// <summary>Deletes an item (DELETE Items(id)).</summary>
+    internal async Task DeleteItemAsync(string id) {
+      pd();
+      jy(id, "Item id must be set before calling this method.");
+      itemId.S(id);
+      await ExecuteCommandAsync(3);
     }
 
     /// <summary>The ShareFile API's address: the setting CloudStorageShareFileURL (environment variable, else

@@ -2,7 +2,7 @@ using CloudStorage;
 
 namespace CloudStorage
 {
-	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
 	{
 		private LinkOptionsData shareSettings;
 		private PermissionOptionsData sessionInfo;
