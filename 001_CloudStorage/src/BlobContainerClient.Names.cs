@@ -255,6 +255,13 @@ namespace CloudStorage {
       }
     }
 
+    /// <summary>The Blob service's address when the setting CloudStorageAzureBlobURL names one (environment variable,
+    /// else appSettings key; path style, e.g. "http://127.0.0.1:10000/devstoreaccount1" for Azurite), else "".</summary>
+    private static string BlobServiceUrl() {
+      string setting = S3RestClient.Setting("CloudStorageAzureBlobURL");
+      return string.IsNullOrEmpty(setting) ? "" : setting.TrimEnd('/');
+    }
+
     // The calls and settings of the public Azureblob component that BlobContainerClient.2-.5 do not hold.
     internal string GetContainerMarker() { return resourceName.K(); }
     internal void SetContainerMarker(string value) { resourceName.S(value); }

@@ -307,10 +307,12 @@ namespace CloudStorage {
       // The host is built from scheme, account host, ".blob" and the endpoint suffix in that
       // order, so the suffix has to carry its own leading dot, as the default ".core.windows.net"
       // does.
+      if (BlobServiceUrl().Length > 0) uri.S(BlobServiceUrl()); else {
       uri.S(this.useHttps ? "https://" : "http://");
       uri.v(accountHost.K());
       uri.v(".blob");
       uri.v(endpointSuffix.K());
+      }
       uri.r('/');
       // The blob name is only looked at inside the container branch, so a blob given without a
       // container is left out of the address.
