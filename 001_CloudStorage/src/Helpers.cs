@@ -17,6 +17,8 @@ namespace CloudStorage {
 			lock (obj) Monitor.PulseAll(obj);
 		}
 		public static void i(object obj) { Signal(obj); }
+		/// <summary>The synchronization context of the calling thread (null on a pool thread).</summary>
+		public static object i() { return SynchronizationContext.Current; }
 		public static object D(Hashtable table, object key) { return table[key]; }
 		public static void j(Hashtable table, object key, object value) { table[key] = value; }
 		public static void Put(Hashtable table, string key, string value) { table[key] = value; }

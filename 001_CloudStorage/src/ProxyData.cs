@@ -47,6 +47,8 @@ namespace CloudStorage {
 		/// names without a dot).
 		/// </summary>
 		public static bool C(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
+		/// <summary>True when the host is reached directly (it is in the bypass list).</summary>
+		public static bool IsAvailable(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
 		public static bool IsBypassed(string host, int port, string bypassList) {
 			if (string.IsNullOrEmpty(bypassList) || string.IsNullOrEmpty(host)) return false;
 			foreach (string raw in bypassList.Split(';', ',')) {
