@@ -459,3 +459,42 @@ namespace CloudStorage {
 		}
 	}
 }
+
+namespace CloudStorage {
+	// The listener's view of the session (ListenerBase): local host, IP version, TLS server settings.
+	internal partial class ChatSession {
+		/// <summary>The local host a server binds to.</summary>
+		protected internal string LocalHostValue = "";
+		/// <summary>Signalled when a server starts or stops listening.</summary>
+		protected internal readonly object ListenSignal = new object();
+		private int ipVersion;
+		private int sslStartMode = 3;
+		private int sslOptions;
+		private string sslCharset = "";
+
+		/// <summary>0 IPv4, 1 IPv6, 2 both.</summary>
+		public int GetIPVersion() { return ipVersion; }
+		public void SetIPVersion(int value) { ipVersion = value; }
+		protected internal bool UseIPv6() { return ipVersion == 1 || ipVersion == 2; }
+		/// <summary>0 automatic, 1 implicit, 2 explicit, 3 none.</summary>
+		public int GetSslStartMode() { return sslStartMode; }
+		public void SetSslStartMode(int value) { sslStartMode = value; }
+		public int GetSslOptions() { return sslOptions; }
+		public void SetSslOptions(int value) { sslOptions = value; }
+		protected internal CertificateHandle GetSslCertificate() { return GetSSLCert(); }
+		/// <summary>Keeps the charset and options that the TLS of accepted connections uses.</summary>
+		protected internal void ApplySslSettings(string charsetName, int options) {
+			sslCharset = charsetName ?? "";
+			sslOptions = options;
+		}
+		public string GetSslCharset() { return sslCharset; }
+		/// <summary>Starts a listen from a clean state: no error of an earlier one is left pending.</summary>
+		protected internal void InitializeSettings() {
+			lastError = null;
+			D(null);
+		}
+		protected internal void ReportException(Exception error) {
+			FireLog(1, "Exception: " + error, "Error");
+		}
+	}
+}
