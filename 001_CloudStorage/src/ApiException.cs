@@ -12,6 +12,7 @@ namespace CloudStorage {
 		public ApiException(string message) : base(message) { code = -1; }
 		/// <summary>Wraps an exception with its own code and message.</summary>
 		public ApiException(Exception cause) : base(ErrorMessage(cause), cause) { code = ErrorCode(cause); }
+		public ApiException(Exception cause, string message) : base(message, cause) { code = ErrorCode(cause); }
 
 		public int GetCode() { return code; }
 		public int U() { return code; }

@@ -12,7 +12,7 @@ namespace CloudStorage
 	/// <summary>
 	/// The base class inherited by all Async UDP classes.
 	/// </summary>
-	internal class DatagramSocketControl : IConnectionSettings
+	internal partial class DatagramSocketControl : IConnectionSettings
 	{
 		protected bool IsFramework40()
 		{
