@@ -31,6 +31,18 @@ namespace CloudStorage
             return this.value;
         }
 
+        /// <summary>The name (HPACK tables and frames).</summary>
+        public string b()
+        {
+            return name;
+        }
+
+        /// <summary>The value (HPACK tables and frames).</summary>
+        public string n()
+        {
+            return value;
+        }
+
         public bool IsEnabled()
         {
             return enabled;
