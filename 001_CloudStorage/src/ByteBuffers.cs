@@ -68,14 +68,45 @@ namespace CloudStorage {
 		public void Reset() { count = 0; }
 	}
 
-	/// <summary>The async family's byte buffer of the codec, gzip and HTTP code.</summary>
-	internal sealed class ByteBuffer3 : ByteArrayBuilder {
-		public ByteBuffer3() { }
-		public ByteBuffer3(int capacity) : base(capacity) { }
+	/// <summary>The async family's byte buffer of the codec, gzip and HTTP code; also a stream that collects what is
+	/// written to it (the gzip compressor's and the transfer cipher's output).</summary>
+	internal sealed class ByteBuffer3 : IAuthMethod {
+		private byte[] data;
+		private int count;
+
+		public ByteBuffer3() : this(256) { }
+		public ByteBuffer3(int capacity) { data = new byte[Math.Max(16, capacity)]; }
+
+		private void Ensure(int size) {
+			if (size <= data.Length) return;
+			byte[] bigger = new byte[Math.Max(size, data.Length * 2)];
+			Buffer.BlockCopy(data, 0, bigger, 0, count);
+			data = bigger;
+		}
+		public void Append(byte[] bytes, int offset, int length) {
+			if (bytes == null || length <= 0) return;
+			Ensure(count + length);
+			Buffer.BlockCopy(bytes, offset, data, count, length);
+			count += length;
+		}
+		public void Append(byte[] bytes) { if (bytes != null) Append(bytes, 0, bytes.Length); }
+		public void AppendByte(byte b) { Ensure(count + 1); data[count++] = b; }
+		private byte[] Copy() { byte[] r = new byte[count]; Buffer.BlockCopy(data, 0, r, 0, count); return r; }
+		private byte[] CopyFrom(int offset) {
+			offset = Math.Max(0, Math.Min(offset, count));
+			byte[] r = new byte[count - offset]; Buffer.BlockCopy(data, offset, r, 0, r.Length); return r;
+		}
+		public override void Write(byte[] buffer, int offset, int length) { Append(buffer, offset, length); }
+		public override void WriteByte(byte value) { AppendByte(value); }
+		public override long Length { get { return count; } }
 
 		public void C(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public void p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
-		public void J(byte[] bytes) { Append(bytes); }
+		public ByteBuffer3 p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); return this; }
+		public ByteBuffer3 J(byte[] bytes) { Append(bytes); return this; }
+		public ByteBuffer3 l(byte[] bytes) { Append(bytes); return this; }
+		public void Reset() { count = 0; }
+		/// <summary>Makes room for at least capacity bytes.</summary>
+		public void e(int capacity) { Ensure(capacity); }
 		public void dj(byte b) { AppendByte(b); }
 		public void n(byte b) { AppendByte(b); }
 		public void S(byte b) { AppendByte(b); }
