@@ -187,38 +187,123 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>Base of the XML service clients (Azure Blob, Azure File).</summary>
+	/// <summary>Base of the XML service clients (Azure Blob, Azure File): requests with a body, and the response XML
+	/// selected by path ("/EnumerationResults/Blobs", the i-th child as "/PageList" with index i).</summary>
 	internal abstract class XmlResponseBase : TransferBase {
+		private System.Xml.XmlDocument responseXml;
+		private System.Xml.XmlNode selected;
+		private string lastRequestText = "";
+
 		protected XmlResponseBase(object owner, object config) : base(owner, config) {
 		}
 
-		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task ReportErrorAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task SendBodyAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>One request: URL, body bytes (length -1: all), then the send with the error and body steps.</summary>
+		protected internal override async Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) {
+			if (data == null) data = CharsetHolder.awa;
+			if (length < 0 || length > data.Length) length = data.Length;
+			byte[] body = new byte[length];
+			Buffer.BlockCopy(data, 0, body, 0, length);
+			LW(command);
+			LF(body);
+			await SendWithRetryAsync(expectedCode, flag);
+		}
+		/// <summary>An error response: the service's error header first (CheckServerError), then the XML Code and Message.</summary>
+		protected internal override Task ReportErrorAsync(TextBuffer2 body) {
+			CheckServerError();
+			string message = body.K();
+			try {
+				Load(message);
+				System.Xml.XmlNode code = responseXml.SelectSingleNode("/Error/Code");
+				System.Xml.XmlNode text = responseXml.SelectSingleNode("/Error/Message");
+				if (code != null) message = "[" + code.InnerText + "]" + (text == null ? "" : ": " + text.InnerText);
+			} catch (System.Xml.XmlException) {
+			}
+			throw new ApiException(600, "Server Error " + message);
+		}
+		/// <summary>An XML response body goes into the reader; any other body leaves it empty.</summary>
+		protected internal override Task SendBodyAsync(TextBuffer2 body) {
+			string text = body.K().Trim();
+			responseXml = null;
+			selected = null;
+			if (text.StartsWith("<", StringComparison.Ordinal)) Load(text);
+			return Task.FromResult(0);
+		}
 
-		protected internal virtual void CheckServerError() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task CreateBlobAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string GetLastRequestText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void SetLastRequestText(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetRequest() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		private void Load(string text) {
+			System.Xml.XmlDocument document = new System.Xml.XmlDocument();
+			document.LoadXml(text);
+			responseXml = document;
+			selected = document.DocumentElement;
+		}
 
-		public int C() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>A response that is not 2xx is an error of the server (the XML clients check their error header first).</summary>
+		protected internal virtual void CheckServerError() {
+			string code = ParseStatusCode(GetStatusLine());
+			if (!code.StartsWith("2", StringComparison.Ordinal)) throw new ApiException(600, "Server Error: " + GetStatusLine());
+		}
+		/// <summary>Creates the resource at the current URL (PUT with no body).</summary>
+		protected internal virtual Task CreateBlobAsync() { return SendCommandAsync(GetRequestUrl(), 5, ""); }
+		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
+		public virtual string GetLastRequestText() { return lastRequestText; }
+		public virtual void SetLastRequestText(string value) { lastRequestText = value ?? ""; }
+		protected internal virtual void ResetRequest() {
+			ResetRequestState();
+			responseXml = null;
+			selected = null;
+		}
+
+		/// <summary>The number of child elements of the selected node.</summary>
+		public int C() {
+			int count = 0;
+			if (selected != null) foreach (System.Xml.XmlNode child in selected.ChildNodes) if (child.NodeType == System.Xml.XmlNodeType.Element) count++;
+			return count;
+		}
 		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
-		public Task<bool> C(string path, TextBuffer2 value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GB(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int GetNodeCount() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetNodeText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GN(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool HasResponseText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ih(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LW(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LX(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string q() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, int value, string defaultValue) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, string value, TextBuffer2 target) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task<bool> C(string path, TextBuffer2 value) {
+			System.Xml.XmlNode node = Find(path);
+			if (node == null) return Task.FromResult(false);
+			selected = node;
+			value.S(node.InnerText);
+			return Task.FromResult(true);
+		}
+		public new void GB(string value) { base.GB(value); }
+		public int GetNodeCount() { return C(); }
+		public string GetNodeText() { return selected == null ? "" : selected.InnerText; }
+		/// <summary>The Content-Type of the request body.</summary>
+		public void GN(string value) { LX(value); }
+		public bool HasResponseText() { return responseXml != null; }
+		public new void ih(string value) { base.ih(value); }
+		public new void LW(string value) { base.LW(value); }
+		public new void LX(string value) { base.LX(value); }
+		/// <summary>The selected element's name.</summary>
+		public string q() { return selected == null ? "" : selected.LocalName; }
+		/// <summary>Selects the node at a path; error 102 when there is none.</summary>
+		public void U(string value) { Select(value); }
+		/// <summary>Selects sub under the index-th (1-based) child of path.</summary>
+		public void U(string name, int value, string defaultValue) { Select(name + "/*[" + value + "]" + defaultValue); }
+		/// <summary>Reads the text at path + sub into target ("" when absent).</summary>
+		public void U(string name, string value, TextBuffer2 target) {
+			System.Xml.XmlNode node = Find(name + value);
+			target.S(node == null ? "" : node.InnerText);
+		}
+		/// <summary>Selects the index-th (1-based) child of path.</summary>
+		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }
+		/// <summary>The selected node's text.</summary>
+		public string Z() { return GetNodeText(); }
+
+		private void Select(string path) {
+			System.Xml.XmlNode node = Find(path);
+			if (node == null) throw new ApiException(102, "XPath not found: " + path + ".");
+			selected = node;
+		}
+		private System.Xml.XmlNode Find(string path) {
+			if (responseXml == null || string.IsNullOrEmpty(path)) return null;
+			try {
+				return responseXml.SelectSingleNode(path.Replace("/[", "/*["));
+			} catch (System.Xml.XPath.XPathException) {
+				return null;
+			}
+		}
 	}
 
 	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests. The token
