@@ -74,6 +74,13 @@ namespace CloudStorage
 			timestamp = 0L;
 		}
 
+		public string q() { return GetName(); }
+		public string S() { return GetPathDisplay(); }
+		public string g() { return GetRev(); }
+		public string K() { return GetServerModified(); }
+		public int Z() { return GetCount(); }
+		public string W() { return GetMediaInfo(); }
+
 		public string GetId()
 		{
 			return id.K();

@@ -1758,23 +1758,24 @@ namespace CloudStorage
 			{
 				if (method.Z("GET"))
 				{
-					await g(path);
+					await GetAsync(path);
 				}
 				else if (method.Z("POST"))
 				{
-					await M(path);
+					SetUrl(path);
+					await PostAsync();
 				}
 				else if (method.Z("PUT"))
 				{
-					await a(path);
+					await PutAsync(path);
 				}
 				else if (method.Z("DELETE"))
 				{
-					await n(path);
+					await DeleteAsync(path);
 				}
 				else if (method.Z("HEAD"))
 				{
-					await U(path);
+					await HeadAsync(path);
 				}
 			}	catch (ApiException ex) {
 					error = ex;

@@ -69,6 +69,8 @@ namespace CloudStorage {
 		public void Cat(string text) { sb.Append(text); }
 		public void Cat(char c) { sb.Append(c); }
 		public void v(string text) { sb.Append(text); }
+		/// <summary>Appends the first count chars of text.</summary>
+		public void v(string text, int count) { text = text ?? ""; sb.Append(text, 0, Math.Max(0, Math.Min(count, text.Length))); }
 		public void n(string text) { sb.Append(text); }
 		public void AppendChar(char c) { sb.Append(c); }
 		public void eu(char c) { sb.Append(c); }

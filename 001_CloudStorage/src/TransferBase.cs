@@ -3,7 +3,7 @@ using System.Security.Cryptography;
 using System.IO;
 
 namespace CloudStorage {
-  internal abstract class TransferBase : HttpRequestSender {
+  internal abstract partial class TransferBase : HttpRequestSender {
     protected internal bool AccumulatePages;
     private bool AllowTransferEventOnly;
     protected internal long TransferredDataLimit;
