@@ -236,7 +236,7 @@ namespace CloudStorage {
 		protected internal string em() { return GetCookieHeader(); }
 		protected internal void Lz(bool enabled) { EnableCookies(enabled); }
 		protected internal void iT(string message) { LogInfo(message); }
-		private void pp(string message, string category) { LogVerbose(message, category); }
+		protected internal void pp(string message, string category) { LogVerbose(message, category); }
 		protected internal void pJ(string message, string category) { LogAt(3, message, category); }
 		private void LogDetail(string message, string category) { LogAt(3, message, category); }
 		private void ConfigureRequest(System.Net.HttpWebRequest request) { ConfigureCertCallback(request); }
@@ -472,6 +472,19 @@ namespace CloudStorage {
 		private async Task OnRequestStreamAsync(ApiException error) {
 			if (error != null) D(error);
 		}
+
+		// The names the HTTP/3 session calls.
+		/// <summary>The server host and port of the request.</summary>
+		internal string ta() { return serverHost; }
+		internal int ti() { return port; }
+		internal string eb() { return serverHost; }
+		internal int eL() { return port; }
+		/// <summary>The lock object the QUIC connection shares.</summary>
+		internal object E() { return awr; }
+		/// <summary>The response body bytes received so far.</summary>
+		internal long th() { return totalBytes; }
+		internal void Lh(string message) { FireSSLStatus(message); }
+		internal Task s(int code, string description) { return FireErrorAsync(code, description); }
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
 		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }
