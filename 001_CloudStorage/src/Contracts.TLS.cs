@@ -2,8 +2,8 @@ using System;
 using System.Threading.Tasks;
 
 // Shared contracts of part TLSW (issue 17): the declarations and member signatures that the other
-// parts call, taken from the callers in 001. Bodies that still throw are filled by part TLSW
-// (ITimeoutSettings and IBlobEvents: the sync family's bases, also used by part S).
+// parts call, taken from the callers in 001. Bodies that still throw are filled by part TLSW;
+// StringUtil's instance half and ITimeoutSettings are filled by part S (issue 20).
 namespace nsoftware.Sys.Internal.Public {
 	/// <summary>An SSPI handle (credentials or security context): two pointer-sized words.</summary>
 	internal sealed class SecHandle {
@@ -53,27 +53,64 @@ namespace CloudStorage {
 	/// members that MarkupReader and ITimeoutSettings' subclasses override.</summary>
 	internal partial class StringUtil {
 		protected internal StringUtil(object owner) {
-			// body: part S (issue 17)
+			ownerArg = owner;
 		}
 
-		public virtual void FireError(int errorCode, string description) { throw new NotImplementedException(); } // body: part S (issue 17)
-		public virtual void Reset(bool value) { throw new NotImplementedException(); } // body: part S (issue 17)
-		protected internal virtual string GetProperty(ConfigLine setting) { throw new NotImplementedException(); } // body: part S (issue 17)
+		/// <summary>Hands an error to the owning component, when the owner is one of the family.</summary>
+		public virtual void FireError(int errorCode, string description) {
+			StringUtil parent = ownerArg as StringUtil;
+			if (parent != null && parent != this) parent.FireError(errorCode, description);
+		}
+
+		/// <summary>Drops the pending error and returns the charset to its default.</summary>
+		public virtual void Reset(bool value) {
+			pendingError = null;
+			charset = "utf-8";
+		}
+
+		/// <summary>The settings every component knows; any other name is refused.</summary>
+		protected internal virtual string GetProperty(ConfigLine setting) {
+			if (setting.Is("CodePage") || setting.Is("Charset")) {
+				if (setting.IsGet()) return charset;
+				W(setting.GetValue());
+				return "";
+			}
+			throw new ServiceException(202, "Unknown config property name \"" + setting.K() + "\".");
+		}
 	}
 
 	/// <summary>The sync family's component base below StringUtil: timeout, config requests and the TLS
 	/// events of the connection (the sync clients implement IBlobEvents through it).</summary>
 	internal abstract class ITimeoutSettings : StringUtil {
+		private int timeout = 60;
+
 		protected ITimeoutSettings(object owner) : base(owner) {
 		}
 
 		/// <summary>The timeout in seconds.</summary>
-		public int C() { throw new NotImplementedException(); } // body: part TLSW (issue 17)
-		public virtual void Reset() { throw new NotImplementedException(); } // body: part TLSW (issue 17)
-		protected internal virtual string GetOrSetConfig(ConfigLine setting) { throw new NotImplementedException(); } // body: part TLSW (issue 17)
-		protected internal virtual string VX(ConfigLine setting) { throw new NotImplementedException(); } // body: part TLSW (issue 17)
-		public virtual void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { throw new NotImplementedException(); } // body: part TLSW (issue 17)
-		public virtual void FireSSLStatus(string message) { throw new NotImplementedException(); } // body: part TLSW (issue 17)
+		public int C() { return timeout; }
+		public void SetTimeoutSeconds(int seconds) { timeout = seconds; }
+		public virtual void Reset() { timeout = 60; Reset(false); }
+		/// <summary>Runs one "name" or "name=value" request: the component's own settings first.</summary>
+		public string Config(string line) { return GetOrSetConfig(new ConfigLine(line)); }
+		protected internal virtual string GetOrSetConfig(ConfigLine setting) { return VX(setting); }
+		protected internal virtual string VX(ConfigLine setting) {
+			if (setting.Is("Timeout")) {
+				if (setting.IsGet()) return timeout.ToString();
+				timeout = setting.GetIntValue();
+				return "";
+			}
+			return GetProperty(setting);
+		}
+		/// <summary>The TLS events go to the owner when it listens for them.</summary>
+		public virtual void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) {
+			IBlobEvents sink = ownerArg as IBlobEvents;
+			if (sink != null && sink != (object)this) sink.FireSSLServerAuthentication(certEncoded, certSubject, certIssuer, status, accept);
+		}
+		public virtual void FireSSLStatus(string message) {
+			IBlobEvents sink = ownerArg as IBlobEvents;
+			if (sink != null && sink != (object)this) sink.FireSSLStatus(message);
+		}
 	}
 
 	/// <summary>Receives the TLS events of a sync-family connection (SslConnection).</summary>

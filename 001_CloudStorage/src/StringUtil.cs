@@ -1,0 +1,33 @@
+using System;
+
+namespace CloudStorage {
+	/// <summary>The instance half of the sync family's root component: the owner it was made for,
+	/// the error a callback left pending, the charset, and the string helpers its subclasses call.</summary>
+	internal partial class StringUtil {
+		protected internal readonly object ownerArg;
+		private Exception pendingError;
+		private string charset = "utf-8";
+
+		/// <summary>Length of a string, 0 for null.</summary>
+		public int GetLength(string text) { return text == null ? 0 : text.Length; }
+		public int LengthOf(string text) { return GetLength(text); }
+		public int TextLength(string text) { return GetLength(text); }
+		/// <summary>Ordinal comparison; null sorts as "".</summary>
+		public int Compare(string a, string b) { return string.CompareOrdinal(a ?? "", b ?? ""); }
+		public int CompareStrings(string a, string b) { return Compare(a, b); }
+		public int CompareNoCase(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
+		public int CompareIgnoreCase(string a, string b) { return CompareNoCase(a, b); }
+
+		/// <summary>The charset that text is read and written in.</summary>
+		public string GetCharset() { return charset; }
+		public void W(string value) { charset = string.IsNullOrEmpty(value) ? "utf-8" : value; }
+		/// <summary>Leaves an error for the next S() to throw (null clears it).</summary>
+		public void J(Exception error) { pendingError = error; }
+		/// <summary>Throws the error a callback left pending, once.</summary>
+		public void S() {
+			Exception error = pendingError;
+			pendingError = null;
+			if (error != null) throw error is ServiceException ? error : new ServiceException(error);
+		}
+	}
+}
