@@ -132,6 +132,7 @@ namespace CloudStorage {
 		public int Length() { return count; }
 		public int l() { return count; }
 		public byte[] ToArray() { return Copy(); }
+		public byte[] GetData() { return Copy(); }
 		public byte[] v() { return Copy(); }
 	}
 }

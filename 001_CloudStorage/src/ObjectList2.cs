@@ -49,13 +49,8 @@ namespace CloudStorage {
 		public void J(int index) { items.RemoveAt(index); }
 		public void Clear() { items.Clear(); }
 		public bool C() { return items.Count == 0; }
-		/// <summary>Removes and returns the last item (null when empty).</summary>
-		public object p() {
-			if (items.Count == 0) return null;
-			object last = items[items.Count - 1];
-			items.RemoveAt(items.Count - 1);
-			return last;
-		}
+		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with J.</summary>
+		public object p() { return items.Count == 0 ? null : items[items.Count - 1]; }
 		public Array ToArray(Type type) { return items.ToArray(type); }
 	}
 }

@@ -45,6 +45,8 @@ namespace CloudStorage.Tests {
     }
   }
 
+  // The classes that read CloudStorageS3URL run one after the other, each with its own moto_server.
+  [Collection("S3")]
   public class Amazons3Tests : IClassFixture<S3StandIn> {
     readonly S3StandIn s3;
     public Amazons3Tests(S3StandIn s3) { this.s3 = s3; }

@@ -1,12 +1,8 @@
-// Amazon S3 client behind the Amazons3 component: path-style REST requests signed with AWS Signature V4.
-// The endpoint is the setting CloudStorageS3URL (environment variable, else appSettings key), default https://s3.amazonaws.com.
+// Amazon S3 client behind the Amazons3 component: the sync family's S3 back end (AmazonS3Transfer, requests
+// signed with AWS Signature V4 by RequestSigner) does the calls. The endpoint is the setting CloudStorageS3URL
+// (environment variable, else appSettings key), default https://s3.amazonaws.com.
 using System;
-using System.Globalization;
-using System.IO;
-using System.Net;
-using System.Security.Cryptography;
-using System.Text;
-using System.Xml;
+using CloudStorage;
 
 namespace nsoftware.CloudStorage {
   internal class S3Exception : Exception {
@@ -15,61 +11,25 @@ namespace nsoftware.CloudStorage {
 
   internal class S3Client {
     internal string AccessKey = "", SecretKey = "", Bucket = "", Region = "us-east-1";
-    internal string URL = Setting("CloudStorageS3URL") ?? "https://s3.amazonaws.com";
+    internal string URL = AmazonS3Transfer.Setting("CloudStorageS3URL") ?? "https://s3.amazonaws.com";
 
-    static string Setting(string key) {
-      string v = Environment.GetEnvironmentVariable(key);
-#pragma warning disable 618
-      return string.IsNullOrEmpty(v) ? System.Configuration.ConfigurationSettings.AppSettings[key] : v;
-#pragma warning restore 618
+    AmazonS3Transfer Connect() {
+      var s3 = new AmazonS3Transfer(null, this);
+      s3.setClientId(AccessKey);
+      s3.setClientSecret(SecretKey);
+      s3.setRegion(Region);
+      s3.SetUrl(URL);
+      return s3;
     }
 
     // Lists the account's buckets (GET on the service) and hands each name to onBucket.
     internal void ListBuckets(Action<string> onBucket) {
-      var doc = new XmlDocument();
-      doc.LoadXml(Send("GET", "/"));
-      foreach (XmlElement b in doc.GetElementsByTagName("Bucket")) onBucket(b["Name"]?.InnerText);
+      try { Connect().ListBuckets(onBucket); } catch (ServiceException ex) { throw new S3Exception(ex.Message, ex); }
     }
 
     // Puts an empty object under the name (a "folder/" name makes the folder marker).
     internal void CreateObject(string name) {
-      Send("PUT", "/" + Bucket + "/" + string.Join("/", Array.ConvertAll(name.Split('/'), Uri.EscapeDataString)));
+      try { Connect().PutObject(Bucket, name, new byte[0]); } catch (ServiceException ex) { throw new S3Exception(ex.Message, ex); }
     }
-
-    string Send(string method, string path) {
-      var uri = new Uri(URL.TrimEnd('/') + path);
-      string now = DateTime.UtcNow.ToString("yyyyMMdd'T'HHmmss'Z'", CultureInfo.InvariantCulture);
-      string scope = now.Substring(0, 8) + "/" + Region + "/s3/aws4_request";
-      string payload = Hex(Sha256(""));
-      const string signed = "host;x-amz-content-sha256;x-amz-date";
-      string canonical = method + "\n" + uri.AbsolutePath + "\n\nhost:" + uri.Authority + "\nx-amz-content-sha256:" + payload
-        + "\nx-amz-date:" + now + "\n\n" + signed + "\n" + payload;
-      byte[] key = Encoding.UTF8.GetBytes("AWS4" + SecretKey);
-      foreach (string part in scope.Split('/')) key = Hmac(key, part);
-      string signature = Hex(Hmac(key, "AWS4-HMAC-SHA256\n" + now + "\n" + scope + "\n" + Hex(Sha256(canonical))));
-      var req = (HttpWebRequest)WebRequest.Create(uri);
-      req.Method = method;
-      req.Headers["x-amz-date"] = now;
-      req.Headers["x-amz-content-sha256"] = payload;
-      req.Headers["Authorization"] = "AWS4-HMAC-SHA256 Credential=" + AccessKey + "/" + scope + ", SignedHeaders=" + signed + ", Signature=" + signature;
-      if (method == "PUT") req.ContentLength = 0;
-      try {
-        using (var resp = req.GetResponse()) using (var r = new StreamReader(resp.GetResponseStream())) return r.ReadToEnd();
-      } catch (WebException ex) {
-        string msg = ex.Message;
-        if (ex.Response != null) using (var r = new StreamReader(ex.Response.GetResponseStream())) {
-          try {
-            var doc = new XmlDocument();
-            doc.LoadXml(r.ReadToEnd());
-            msg = doc.DocumentElement["Code"]?.InnerText + ": " + doc.DocumentElement["Message"]?.InnerText;
-          } catch (XmlException) { }
-        }
-        throw new S3Exception(msg, ex);
-      }
-    }
-
-    static byte[] Sha256(string s) { using (var h = SHA256.Create()) return h.ComputeHash(Encoding.UTF8.GetBytes(s)); }
-    static byte[] Hmac(byte[] key, string s) { using (var h = new HMACSHA256(key)) return h.ComputeHash(Encoding.UTF8.GetBytes(s)); }
-    static string Hex(byte[] b) { return BitConverter.ToString(b).Replace("-", "").ToLowerInvariant(); }
   }
 }
