@@ -33,6 +33,7 @@ namespace CloudStorage
             Reset();
             // With no host given, the local host is left as it stands after Reset.
             if (!ByteArrayHelper.IsEmpty(host)) this.SetLocalHost(host);
+            SetLocalPort(port);
             SetListening(true);
             SetRunning(true);
             this.SetAcceptData(true);
@@ -75,7 +76,7 @@ namespace CloudStorage
                     if (lineBuffer.Length() > 5 && lineBuffer.IndexOf(" ", 5) >= 0) // the url must be at least 1 character
                     {
                         // remove "GET " then get up to last space
-                        lineBuffer.Substring(4, lineBuffer.LastIndexOf(" "));
+                        lineBuffer.KeepRange(4, lineBuffer.LastIndexOf(" "));
                         // Only the request target reaches the server, without the method or the
                         // version. If the buffer holds "GET /a/b HTTP/1.1", the target is "/a/b".
                         server.FireRequest(host, lineBuffer.ToString());
