@@ -100,6 +100,8 @@ namespace CloudStorage {
 		private readonly Regex regex;
 		public PatternMatcher(string pattern) { regex = new Regex(pattern); }
 		public PatternMatch v(string input) { return new PatternMatch(regex.Match(input ?? "")); }
+		/// <summary>Replaces every match of pattern in text.</summary>
+		public static string U(string text, string pattern, string replacement) { return Regex.Replace(text ?? "", pattern, replacement); }
 	}
 
 	internal sealed class PatternMatch {

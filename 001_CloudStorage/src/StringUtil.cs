@@ -8,6 +8,9 @@ namespace CloudStorage {
 		private Exception pendingError;
 		private string charset = "utf-8";
 
+		/// <summary>True where the Windows registry cannot be read (not Windows).</summary>
+		public static bool I() { return !X; }
+
 		/// <summary>Length of a string, 0 for null.</summary>
 		public int GetLength(string text) { return text == null ? 0 : text.Length; }
 		public int LengthOf(string text) { return GetLength(text); }
