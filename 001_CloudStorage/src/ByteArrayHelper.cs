@@ -52,7 +52,8 @@ namespace CloudStorage {
 
 		public static string Base64Encode(byte[] data) { return StringUtil2.o(data); }
 		public static byte[] Base64Decode(string text) { return Convert.FromBase64String((text ?? "").Trim()); }
-		public static byte[] b(byte[] data) { return StringUtil2.g(data, false); }
+		/// <summary>A copy of data.</summary>
+		public static byte[] b(byte[] data) { return StringUtil2.W(data); }
 		public static byte[] b(byte[] der, string label) { return StringUtil2.PemEncode(der, label); }
 		public static string n(long value, int digits, bool upper) { return StringUtil2.W(value, digits, upper); }
 		public static byte[] J(int format, byte[] data) { return StringUtil2.p(format, data); }

@@ -1,133 +1,245 @@
 using System;
 using System.Collections;
+using System.Collections.Generic;
+using System.Security.Cryptography;
+using System.Text;
 
-// Shared contracts of part CERT (issue 17): the declarations and member signatures that the other
-// parts call, taken from the callers in 001. Bodies that still throw are filled by part CERT.
-// A member whose argument type is not known from the callers takes object; one whose signature
-// needs a type that another part still has to write is listed as a comment.
+// Shared contracts of part CERT (issue 17), filled by part CERT (issue 18): the certificate handle of the
+// async family, host-name matching, and ChainValidator's members that the other files call.
+// Still to come with the TLS files that call them (TLSM, TLSW): CertificateHandle C, D, g, GetHandle, l,
+// o, pc, pq, pU, q, S, T(value), va-like key accessors Y/Z; HostNameMatcher's TLS tables and labels
+// (A d e G j k m t V y o ol oo P Z iii, b, v(object)); ChainValidator n, S, E, J, g, eG(text, names) and
+// the key helpers eb, ep, eS, et, f, H, Qa, QC, Qh, QM, QQ, Qy, fkx.
 namespace CloudStorage {
-	/// <summary>An X.509 certificate with its key, store and parsed fields.</summary>
+	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>
 	internal sealed class CertificateHandle {
-		public CertificateHandle() { }
-		/// <summary>Loads the certificate of a store (type, content, password, subject).</summary>
-		public CertificateHandle(int storeType, object store, object password, string subject) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public CertificateHandle(string encoded) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public CertificateHandle(byte[] encoded) { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		private int storeType;
+		private byte[] store = Constants.j;
+		private string password = "";
+		private string subject = "";
+		private ICertStore certStore;
+		private CertEntry entry;
 
-		public void C(bool value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		// public CertificateStoreHandler D();  (needs CertificateStoreHandler, TLSW)
-		public byte[] F() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public void g(object value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public IntPtr GetHandle() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string GetSubject() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string GetSubjectAltNames() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public void l() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>True when the certificate may be edited.</summary>
-		public bool o() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public void o(object value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public byte[] pc() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public ObjectList2 pD() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public bool pG() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string ph() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public byte[] pj() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public ObjectList2 pl() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public CertificateHandle[] pm() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>The issuer's subject.</summary>
-		public string po() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public ObjectList2 pq() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string pR() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string pU() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public byte[] pv() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public object py() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public object q() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>The extension with an OID.</summary>
-		public object S(string oid) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public object T() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public void T(object value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>The certificate's attributes (JWK_*, PKCS11_*).</summary>
-		public Hashtable U() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public object va() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string vB() { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		public CertificateHandle() { }
+		/// <summary>Loads the certificate of a subject from a store (type, content or file name, password).</summary>
+		public CertificateHandle(int storeType, object store, object password, string subject) {
+			this.storeType = storeType;
+			this.store = store as byte[] ?? StringUtil2.GetBytes(store as string ?? "");
+			this.password = password as string ?? "";
+			this.subject = subject ?? "";
+			if (storeType == 0 || storeType == 1) certStore = new MemoryCertStore();
+			else if (storeType == 11 || storeType == 12) certStore = new StoreHelper();
+			else if (storeType == 2 || storeType == 3) certStore = new SmartCardStore(false);
+			else certStore = new NativeCertStore();
+			certStore.Aj(storeType, this.store, this.password);
+			entry = certStore.yy(this.subject, null);
+			if (entry == null) throw new ApiException(271, "Certificate not found: " + this.subject);
+		}
+		/// <summary>A certificate from its PEM or base64 text.</summary>
+		public CertificateHandle(string encoded) : this(7, encoded, "", "*") { }
+		/// <summary>A certificate from its DER (or PEM) bytes.</summary>
+		public CertificateHandle(byte[] encoded) : this(9, encoded, "", "*") { }
+		private CertificateHandle(CertEntry entry) { this.entry = entry; storeType = 9; store = entry.q(); subject = entry.U(); }
+
+		internal CertEntry Entry() { return entry; }
+		/// <summary>Every certificate of the store.</summary>
+		internal List<CertEntry> Entries() { return certStore == null ? new List<CertEntry> { entry } : new List<CertEntry>(certStore.Entries()); }
+
+		/// <summary>The store type.</summary>
+		public int e() { return storeType; }
+		/// <summary>The store content (or file name).</summary>
+		public byte[] F() { return store; }
+		/// <summary>The store password.</summary>
+		public string T() { return password; }
+		/// <summary>The subject ("CN=host, O=org").</summary>
+		public string po() { return entry == null ? subject : entry.U(); }
+		public string GetSubject() { return po(); }
+		/// <summary>The issuer.</summary>
+		public string ph() { return entry == null ? "" : entry.T(); }
+		/// <summary>The subject alternative names ("a, b").</summary>
+		public string pR() { return GetSubjectAltNames(); }
+		public string GetSubjectAltNames() {
+			byte[] value = Extension("2.5.29.17");
+			if (value.Length == 0) return "";
+			var list = new AltNameList();
+			list.H(value);
+			var names = new List<string>();
+			for (int i = 0; i < list.v(); i++) if (list.e(i).x != null) names.Add(list.e(i).x);
+			return string.Join(", ", names.ToArray());
+		}
+		/// <summary>The DER encoding.</summary>
+		public byte[] pj() { return entry == null ? Constants.j : entry.q(); }
+		public byte[] pv() { return pj(); }
+		/// <summary>0 within the validity period, -1 before it, 1 after it.</summary>
+		public int py() {
+			DateTime now = DateTime.UtcNow;
+			return now < entry.NotBefore() ? -1 : now > entry.NotAfter() ? 1 : 0;
+		}
+		public string NotBefore() { return entry.D(); }
+		public string NotAfter() { return entry.r(); }
+		/// <summary>The signature algorithm's name (RSA_SHA256RSA, ECDSA_SHA256...).</summary>
+		public string va() { return entry == null ? null : entry.x(); }
 		/// <summary>The serial number (hex).</summary>
-		public string vc() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public string vG() { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		public string vc() { return entry == null ? "" : entry.H(); }
+		/// <summary>The SHA-1 thumbprint (hex).</summary>
+		public string vN() { return entry == null ? "" : entry.Thumbprint(); }
 		/// <summary>True when the certificate has a private key.</summary>
-		public bool vh() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public IntPtr vi() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public int vm() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>The thumbprint (hex).</summary>
-		public string vN() { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public void Y(object value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public object Z() { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		public bool vh() { return entry != null && entry.PrivateKey != null; }
+		public bool pG() { return vh(); }
+		/// <summary>The key type: 1 RSA, 2 DSA, 3 EC, 4 EdDSA.</summary>
+		public int vm() {
+			string name = entry == null ? "" : entry.W();
+			return name == "RSA_RSA" ? 1 : name == "X957_DSA" ? 2 : name == "IdEcPublicKey" ? 3 : name == "EdDSA" ? 4 : 0;
+		}
+		/// <summary>The thumbprint (SHA-1, hex) of the key.</summary>
+		public string vB() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
+		/// <summary>The key algorithm's name.</summary>
+		public string vG() { return entry == null ? "" : entry.W(); }
+		/// <summary>The SubjectPublicKeyInfo encoding.</summary>
+		public byte[] pc() { return entry == null || entry.PublicKey() == null ? Constants.j : entry.PublicKey().Encoded; }
+		/// <summary>Every certificate of the store (the chain of a PEM or PFX store).</summary>
+		public CertificateHandle[] pm() {
+			if (certStore == null) return new[] { this };
+			var list = new List<CertificateHandle>();
+			Pkcs12ContainerOf(certStore, list);
+			return list.ToArray();
+		}
+		private static void Pkcs12ContainerOf(ICertStore s, List<CertificateHandle> list) { foreach (CertEntry e in s.Entries()) if (!e.fJ()) list.Add(new CertificateHandle(e)); }
+		/// <summary>The CRL distribution points (URLs).</summary>
+		public ObjectList2 pl() {
+			var urls = new ObjectList2();
+			byte[] value = Extension("2.5.29.31");
+			if (value.Length == 0) return urls;
+			Asn1Node root = new Asn1Node(value);
+			for (int i = 0; i < root.Xm(); i++)
+				for (int f = 0; f < root.Xd(i).Xm(); f++) {
+					Asn1Node node = root.Xd(i).Xd(f);
+					if (node.a() != 0xa0 || node.Xd(0).a() != 0xa0) continue;
+					for (int n = 0; n < node.Xd(0).Xm(); n++) if (node.Xd(0).Xd(n).a() == 0x86) urls.Add(Encoding.ASCII.GetString(node.Xd(0).Xd(n).n(0)));
+				}
+			return urls;
+		}
+		/// <summary>The authority information access: method OID, AccessDescription, ...</summary>
+		public ObjectList2 pD() {
+			var list = new ObjectList2();
+			byte[] value = Extension("1.3.6.1.5.5.7.1.1");
+			if (value.Length == 0) return list;
+			Asn1Node root = new Asn1Node(value);
+			for (int i = 0; i < root.Xm(); i++) {
+				var name = new GeneralName();
+				name.H(root.Xd(i).Xd(1).C);
+				list.Add(root.Xd(i).Xd(0).Xa());
+				list.Add(new AccessDescription { W = name.x ?? "" });
+			}
+			return list;
+		}
+		/// <summary>The certificate's attributes (subject, issuer, dates, key).</summary>
+		public Hashtable U() {
+			var h = new Hashtable();
+			if (entry == null) return h;
+			h["Subject"] = entry.U(); h["Issuer"] = entry.T(); h["SerialNumber"] = entry.H();
+			h["NotBefore"] = entry.D(); h["NotAfter"] = entry.r(); h["KeyAlgorithm"] = entry.W();
+			return h;
+		}
+		private byte[] Extension(string oid) {
+			if (entry != null) foreach (CertExtension e in entry.e()) if (e.GetName() == oid) return e.GetValue();
+			return Constants.j;
+		}
 	}
 
-	/// <summary>Host-name matching against a certificate, and the TLS labels and name tables.</summary>
+	/// <summary>Host-name matching against a certificate's subject and alternative names.</summary>
 	internal static class HostNameMatcher {
+		/// <summary>Chain status: OK, a certificate outside its validity, a root not trusted.</summary>
+		public static uint iie { get { return 0; } }
+		public static uint iif { get { return 0x800B0101; } }
+		public static uint Q { get { return 0x800B0109; } }
+
 		/// <summary>True when the subject's CN matches the host.</summary>
-		public static bool MatchesName(string subject, string host) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		/// <summary>True when one of the subject alternative names matches the host.</summary>
-		public static bool MatchesAnyName(string subjectAltNames, string host) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool v(string subject, string host) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string v(object value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool I(string subjectAltNames, string host) { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		public static bool MatchesName(string subject, string host) {
+			foreach (string part in SplitNames(subject)) {
+				string p = part.Trim();
+				if (p.StartsWith("CN=", StringComparison.OrdinalIgnoreCase) && Matches(p.Substring(3).Trim('"'), host)) return true;
+			}
+			return false;
+		}
+		/// <summary>True when one of the subject alternative names ("a, b") matches the host.</summary>
+		public static bool MatchesAnyName(string subjectAltNames, string host) {
+			foreach (string name in SplitNames(subjectAltNames)) {
+				string n = name.Trim();
+				int colon = n.IndexOf(':');
+				if (colon > 0 && colon < 6 && n.IndexOf('.') > colon) n = n.Substring(colon + 1);
+				if (Matches(n, host)) return true;
+			}
+			return false;
+		}
+		public static bool v(string subject, string host) { return MatchesName(subject, host); }
+		public static bool I(string subjectAltNames, string host) { return MatchesAnyName(subjectAltNames, host); }
 
-		// Name tables: group, scheme and alert names to ids and back.
-		public static int a(string groupName) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static int D(string schemeName) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string l(int code) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string l(int code, object context) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string q(int code) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool b(byte value) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] C(byte[] a, byte[] b) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] K(byte[] a, byte[] b, byte[] c) { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		private static string[] SplitNames(string text) { return (text ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries); }
+		/// <summary>A certificate name against a host: case-insensitive, "*." matching one leftmost label.</summary>
+		private static bool Matches(string pattern, string host) {
+			if (string.IsNullOrEmpty(pattern) || string.IsNullOrEmpty(host)) return false;
+			pattern = pattern.TrimEnd('.'); host = host.TrimEnd('.');
+			if (string.Equals(pattern, host, StringComparison.OrdinalIgnoreCase)) return true;
+			if (!pattern.StartsWith("*.", StringComparison.Ordinal)) return false;
+			int dot = host.IndexOf('.');
+			return dot > 0 && string.Equals(pattern.Substring(1), host.Substring(dot), StringComparison.OrdinalIgnoreCase);
+		}
 
-		// TLS key-schedule labels and constants.
-		public static byte[] A { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] d { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] e { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] G { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] j { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] k { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] m { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] t { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] V { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] y { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] o { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] ol { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] oo { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] P { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static byte[] Z { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static int iii { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static uint iie { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static uint iif { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
-		public static uint Q { get { throw new NotImplementedException(); } } // body: part CERT (issue 17)
+		/// <summary>a followed by b.</summary>
+		public static byte[] C(byte[] a, byte[] b) { return Asn1Node.Concat(a, b); }
+		/// <summary>a, b and c one after another.</summary>
+		public static byte[] K(byte[] a, byte[] b, byte[] c) { return Asn1Node.Concat(a, b, c); }
 	}
 
 	/// <summary>ChainValidator's members that the other files call and ChainValidator.cs does not hold.</summary>
 	internal sealed partial class ChainValidator {
-		public static string[] SplitCertificates(string text) { throw new NotImplementedException(); } // body: part CERT (issue 17)
+		/// <summary>The PEM certificates of a text.</summary>
+		public static string[] SplitCertificates(string text) { return CertHelper.Qe(text); }
 		public static string[] Qw(string text) { return SplitCertificates(text); }
-		public static object n(CertificateHandle certificate) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static object S(CertificateHandle certificate) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool R(object a, object b, object c, CertificateHandle certificate) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static uint Verify(CertificateHandle certificate, ObjectList2 chain, string host, string usage, int flags, string crl, string ocsp, string[] trusted, string[] extra, int options) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool eC(byte[] a, byte[] b) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static CertificateHandle eG(string text, string[] names) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] E(object key, string ext, bool flag, string password, Hashtable attributes) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] J(string subject, int keySize, string password, int validityOffset, int validityTime, CertificateHandle issuer, object key, ObjectList2 extensions, int serial, string algorithm, string comment) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string g(byte[] data, int offset, int length, int type, CertificateHandle certificate, string password) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool Z(object a, object b) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static bool Z(string a, string b, string c) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static string Qv(byte[] data) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] Qv(string text, string label) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		public static byte[] Qe(string text) { throw new NotImplementedException(); } // body: part CERT (issue 17)
-		// Need types that CERT still has to write:
-		// public static CertificateExtension eb(string text);
-		// public static PrivateKeyInfo ep(string text, int type);
-		// public static string eS(PrivateKeyInfo key, string password);
-		// public static void et(PrivateKeyInfo key, object value);  and  et(byte[] data)
-		// public static CertificateSubject f(PrivateKeyInfo key, string a, string b, ObjectList2 list);
-		// public static void H(PrivateKeyInfo key, byte[] data, bool a, bool b, string c);
-		// and Qa, QC, Qh, QM, QQ, Qy, fkx (argument types unknown from the callers).
+		/// <summary>Verifies a certificate and its chain (see C).</summary>
+		public static uint Verify(CertificateHandle certificate, ObjectList2 chain, string host, string usage, int flags, string crl, string ocsp, string[] trusted, string[] extra, int options) {
+			return C(certificate, chain, host, usage, flags, crl, ocsp, trusted, extra, options, false).GetAwaiter().GetResult();
+		}
+		/// <summary>True when two serial numbers are equal (leading zeros aside).</summary>
+		public static bool eC(byte[] a, byte[] b) { return StringUtil2.mg(new KeyNumber(a).Bytes(), new KeyNumber(b).Bytes()); }
+		/// <summary>The hash of a distinguished name's text (SHA-1, hex), to compare names.</summary>
+		public static string eG(string name) { return StringUtil2.ToHex(StringUtil2.p(7, StringUtil2.GetBytes((name ?? "").Trim().ToUpperInvariant()))); }
+		/// <summary>A name's encoding as text (hex), to compare names.</summary>
+		private static string M(byte[] name) { return StringUtil2.ToHex(name); }
+		/// <summary>True when the issuer's key verifies a signature over data.</summary>
+		public static bool R(byte[] data, string algorithm, byte[] signature, CertificateHandle issuer) {
+			return VerifySignature(data, algorithm, signature, issuer.Entry().PublicKey());
+		}
+		/// <summary>True when the issuer's encoded certificate verifies the certificate's signature.</summary>
+		public static bool Z(byte[] certificate, byte[] issuer) { return ChainVerifier.Verifies(new CertEntry(certificate), new CertEntry(issuer)); }
+		/// <summary>True when the allowed algorithms ("sha256rsa, ..." or "*") name the hash with the key algorithm.</summary>
+		public static bool Z(string allowed, string hash, string keyAlgorithm) {
+			foreach (string a in allowed.Split(',')) {
+				string n = a.Trim().ToLowerInvariant();
+				if (n == "*" || n == hash + keyAlgorithm || n == hash + "with" + keyAlgorithm || n == keyAlgorithm + "-" + hash || n == hash) return true;
+			}
+			return false;
+		}
+		/// <summary>DER data as PEM text of a certificate.</summary>
+		public static string Qv(byte[] data) { return StringUtil2.VY(StringUtil2.b(data, "CERTIFICATE")); }
+		/// <summary>The DER data of a PEM block with a label.</summary>
+		public static byte[] Qv(string text, string label) {
+			string begin = "-----BEGIN " + label + "-----", end = "-----END " + label + "-----";
+			int b = text.IndexOf(begin, StringComparison.Ordinal);
+			if (b < 0) return Convert.FromBase64String(text.Trim());
+			int e = text.IndexOf(end, b, StringComparison.Ordinal);
+			return Convert.FromBase64String(text.Substring(b + begin.Length, e - b - begin.Length).Replace("\r", "").Replace("\n", "").Trim());
+		}
+		/// <summary>An extendedKeyUsage value from comma-separated OIDs.</summary>
+		public static byte[] Qe(string text) { return CertHelper.tX(text); }
+
+		/// <summary>True when a public key verifies a signature (RSA PKCS#1 v1.5) over data.</summary>
+		public static bool VerifySignature(byte[] data, string signatureOid, byte[] signature, PublicKeyInfo key) {
+			string hash = CertEntry.HashOf(signatureOid);
+			RsaPublicKey rsa = key as RsaPublicKey;
+			if (rsa == null || hash.Length == 0 || hash == "SHA224") return false;
+			try { return rsa.Verify(data, signature, hash); } catch (CryptographicException) { return false; }
+		}
 	}
 }

@@ -1,0 +1,194 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>A private key: RSA parameters (Rsa) or, for other algorithms, its PKCS#8 encoding.</summary>
+	internal sealed class PrivateKeyInfo {
+		public RSAParameters? Rsa;
+		public byte[] Pkcs8 = Constants.j;
+		public string Algorithm = "";
+		private string password = "";
+		/// <summary>Sets the password the key is protected with.</summary>
+		public void D(string value) { password = value ?? ""; }
+		/// <summary>True for an elliptic-curve key.</summary>
+		public bool S() { return Algorithm == "1.2.840.10045.2.1"; }
+		/// <summary>True for an EdDSA key.</summary>
+		public bool o() { return Algorithm == "1.3.101.112" || Algorithm == "1.3.101.113"; }
+		/// <summary>True when the key holds its private part.</summary>
+		public bool dE() { return Rsa.HasValue || Pkcs8.Length > 0; }
+		/// <summary>True when the key is an RSA key.</summary>
+		public bool uy() { return Rsa.HasValue; }
+
+		/// <summary>Parses a PKCS#1 RSAPrivateKey or an unencrypted PKCS#8 PrivateKeyInfo.</summary>
+		public static PrivateKeyInfo Parse(byte[] der, bool pkcs8) {
+			var key = new PrivateKeyInfo();
+			Asn1Node node = new Asn1Node(der);
+			if (pkcs8) {
+				key.Pkcs8 = der;
+				key.Algorithm = node.Xd(1).Xd(0).Xa();
+				if (key.Algorithm != "1.2.840.113549.1.1.1") return key;
+				node = new Asn1Node(node.Xd(2).n(0));
+			} else key.Algorithm = "1.2.840.113549.1.1.1";
+			Func<int, int, byte[]> part = (i, size) => {
+				byte[] v = new KeyNumber(node.Xd(i).n(0)).Bytes();
+				if (size <= v.Length) return v;
+				byte[] r = new byte[size];
+				Array.Copy(v, 0, r, size - v.Length, v.Length);
+				return r;
+			};
+			byte[] n = part(1, 0);
+			int half = (n.Length + 1) / 2;
+			key.Rsa = new RSAParameters {
+				Modulus = n, Exponent = part(2, 0), D = part(3, n.Length), P = part(4, half), Q = part(5, half),
+				DP = part(6, half), DQ = part(7, half), InverseQ = part(8, half)
+			};
+			return key;
+		}
+	}
+
+	// The parts of a loaded certificate as the store code reaches them: ChainItem.X.X is the certificate,
+	// its p() the encoding, n the signed part with the subject (M.R) and issuer (R) names, v their CN, H its text.
+	internal sealed class NameAttribute { public string H = ""; }
+	internal sealed class NamePart { public NameAttribute v = new NameAttribute(); }
+	internal sealed class SubjectPart { public NamePart R = new NamePart(); }
+	internal sealed class SignedPart { public SubjectPart M = new SubjectPart(); public NamePart R = new NamePart(); }
+	internal sealed class CertRecord {
+		public readonly CertEntry Entry;
+		public SignedPart n = new SignedPart();
+		public CertRecord(CertEntry entry) {
+			Entry = entry;
+			n.M.R.v.H = CommonName(entry.U());
+			n.R.v.H = CommonName(entry.T());
+		}
+		public byte[] p() { return Entry.q(); }
+		private static string CommonName(string dn) {
+			foreach (string part in dn.Split(new[] { ", " }, StringSplitOptions.None)) if (part.StartsWith("CN=", StringComparison.Ordinal)) return part.Substring(3).Trim('"');
+			return "";
+		}
+	}
+	internal sealed class CertBag { public CertRecord X; }
+	internal sealed class ChainItem { public CertBag X; }
+
+	/// <summary>The certificates and keys of store data in any of its forms (PFX, PEM, DER, base64), read from a
+	/// file when the data is a file name; S selects the certificate of a subject.</summary>
+	internal sealed class Pkcs12Container {
+		private readonly List<CertEntry> certs = new List<CertEntry>();
+		private readonly List<PrivateKeyInfo> keys = new List<PrivateKeyInfo>();
+		private CertEntry selected;
+		private int type = 9;
+		private bool fromFile;
+
+		/// <summary>Loads store data (or the file it names) with its password.</summary>
+		public void M(byte[] data, string password) {
+			data = data ?? Constants.j;
+			string text = data.Length < 4096 ? Encoding.UTF8.GetString(data).Trim() : "";
+			if (text.Length > 0 && text.IndexOf('\n') < 0 && text.IndexOf("-----", StringComparison.Ordinal) < 0 && File.Exists(text)) { n(text, password); return; }
+			Parse(data, password);
+		}
+		/// <summary>Loads a file.</summary>
+		public void n(string file) { n(file, ""); }
+		private void n(string file, string password) { fromFile = true; Parse(File.ReadAllBytes(file), password); }
+
+		private void Parse(byte[] data, string password) {
+			certs.Clear(); keys.Clear(); selected = null;
+			if (data.Length == 0) return;
+			string text = Encoding.ASCII.GetString(data);
+			if (text.IndexOf("-----BEGIN ", StringComparison.Ordinal) >= 0) { type = fromFile ? 6 : 7; ParsePem(text); return; }
+			if (data[0] == 0x30) {
+				try { certs.Add(new CertEntry(data)); type = fromFile ? 8 : 9; return; } catch (Exception) { }
+				try { ParsePfx(data, password); type = fromFile ? 2 : 3; return; } catch (Exception) { }
+			}
+			try {
+				byte[] decoded = Convert.FromBase64String(text.Trim());
+				if (decoded.Length > 0) { Parse(decoded, password); return; }
+			} catch (FormatException) { }
+			throw new ServiceException(271, "Unrecognized certificate store data.");
+		}
+
+		private void ParsePem(string text) {
+			int pos = 0;
+			while ((pos = text.IndexOf("-----BEGIN ", pos, StringComparison.Ordinal)) >= 0) {
+				int labelEnd = text.IndexOf("-----", pos + 11, StringComparison.Ordinal);
+				string label = text.Substring(pos + 11, labelEnd - pos - 11);
+				string endMark = "-----END " + label + "-----";
+				int stop = text.IndexOf(endMark, labelEnd, StringComparison.Ordinal);
+				if (stop < 0) throw new ServiceException(271, "Invalid PEM data: no " + endMark + ".");
+				string body = text.Substring(labelEnd + 5, stop - labelEnd - 5);
+				if (body.IndexOf("Proc-Type:", StringComparison.Ordinal) >= 0) throw new ServiceException(271, "Encrypted PEM keys are not supported.");
+				byte[] der = Convert.FromBase64String(body.Replace("\r", "").Replace("\n", "").Trim());
+				if (label == "CERTIFICATE" || label == "X509 CERTIFICATE" || label == "TRUSTED CERTIFICATE") certs.Add(new CertEntry(der));
+				else if (label == "RSA PRIVATE KEY") keys.Add(PrivateKeyInfo.Parse(der, false));
+				else if (label == "PRIVATE KEY") keys.Add(PrivateKeyInfo.Parse(der, true));
+				pos = stop + endMark.Length;
+			}
+			MatchKeys();
+		}
+
+		private void ParsePfx(byte[] data, string password) {
+			var collection = new X509Certificate2Collection();
+			collection.Import(data, password, X509KeyStorageFlags.Exportable);
+			foreach (X509Certificate2 cert in collection) {
+				var entry = new CertEntry(cert.RawData);
+				if (cert.HasPrivateKey && cert.PrivateKey is RSA) entry.PrivateKey = new PrivateKeyInfo { Rsa = ((RSA)cert.PrivateKey).ExportParameters(true), Algorithm = "1.2.840.113549.1.1.1" };
+				certs.Add(entry);
+			}
+		}
+
+		/// <summary>Gives each certificate the private key of its public key.</summary>
+		private void MatchKeys() {
+			foreach (PrivateKeyInfo key in keys) {
+				bool matched = false;
+				foreach (CertEntry cert in certs) {
+					RsaPublicKey pub = cert.PublicKey() as RsaPublicKey;
+					if (pub != null && key.Rsa.HasValue && StringUtil2.mg(pub.Nd().Bytes(), new KeyNumber(key.Rsa.Value.Modulus).Bytes())) { cert.PrivateKey = key; matched = true; }
+				}
+				if (!matched && certs.Count == 0) certs.Add(CertEntry.ForKey(key, null));
+			}
+		}
+
+		/// <summary>The store type detected by M (2/3 PFX, 6/7 PEM, 8/9 DER; file or blob).</summary>
+		public int D() { return type; }
+		/// <summary>True when a private key was loaded.</summary>
+		public bool o() { return ks() != null; }
+		/// <summary>The private key of the selected certificate (or the first one).</summary>
+		public PrivateKeyInfo ks() {
+			if (selected != null && selected.PrivateKey != null) return selected.PrivateKey;
+			foreach (CertEntry c in certs) if (c.PrivateKey != null) return c.PrivateKey;
+			return keys.Count > 0 ? keys[0] : null;
+		}
+		/// <summary>Lets a key be used with any certificate of the store (when no key matched).</summary>
+		public void kR() { if (selected != null && selected.PrivateKey == null && keys.Count > 0) selected.PrivateKey = keys[0]; }
+		/// <summary>Selects the certificate of a subject ("*" or empty: the first).</summary>
+		public void S(string subject) { selected = Find(subject); }
+		public CertEntry Selected() { return selected; }
+		public List<CertEntry> Entries() { return certs; }
+		/// <summary>Every certificate as a ChainItem.</summary>
+		public ObjectList kD() {
+			var list = new ObjectList();
+			foreach (CertEntry c in certs) if (!c.fJ()) list.Add(Item(c));
+			return list;
+		}
+		/// <summary>The selected certificate (null when none).</summary>
+		public ChainItem q() { return selected == null || selected.fJ() ? null : Item(selected); }
+		private static ChainItem Item(CertEntry c) { return new ChainItem { X = new CertBag { X = new CertRecord(c) } }; }
+
+		/// <summary>The certificate whose subject matches: "*"/empty the first, else a full DN, a part ("CN=x") or a CN.</summary>
+		public CertEntry Find(string subject) {
+			if (certs.Count == 0) return null;
+			if (string.IsNullOrEmpty(subject) || subject == "*") return certs[0];
+			foreach (CertEntry c in certs) {
+				string dn = c.U();
+				if (string.Equals(dn, subject, StringComparison.OrdinalIgnoreCase) || string.Equals(c.J(), subject, StringComparison.OrdinalIgnoreCase)) return c;
+				foreach (string part in dn.Split(new[] { ", " }, StringSplitOptions.None)) {
+					if (string.Equals(part, subject, StringComparison.OrdinalIgnoreCase)) return c;
+					if (part.StartsWith("CN=", StringComparison.Ordinal) && string.Equals(part.Substring(3).Trim('"'), subject, StringComparison.OrdinalIgnoreCase)) return c;
+				}
+			}
+			return null;
+		}
+	}
+}

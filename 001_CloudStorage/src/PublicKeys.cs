@@ -1,0 +1,203 @@
+using System;
+using System.IO;
+using System.Security.Cryptography;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>A big-endian unsigned number of a key (modulus, exponent, DSA parameter).</summary>
+	internal sealed class KeyNumber {
+		private readonly byte[] magnitude;
+		public KeyNumber(byte[] value) {
+			int i = 0;
+			while (i < value.Length - 1 && value[i] == 0) i++;
+			magnitude = new byte[value.Length - i];
+			Array.Copy(value, i, magnitude, 0, magnitude.Length);
+		}
+		/// <summary>The number in SSH mpint form (a leading zero when the top bit is set).</summary>
+		public byte[] C() {
+			if (magnitude.Length > 0 && (magnitude[0] & 0x80) != 0) {
+				byte[] r = new byte[magnitude.Length + 1];
+				Array.Copy(magnitude, 0, r, 1, magnitude.Length);
+				return r;
+			}
+			return (byte[])magnitude.Clone();
+		}
+		/// <summary>The unsigned magnitude.</summary>
+		public byte[] Bytes() { return (byte[])magnitude.Clone(); }
+	}
+
+	/// <summary>The public key of a certificate (SubjectPublicKeyInfo), by algorithm.</summary>
+	internal abstract class PublicKeyInfo {
+		/// <summary>The encoded SubjectPublicKeyInfo.</summary>
+		public byte[] Encoded;
+		/// <summary>The key size in bits.</summary>
+		public abstract int KeyBits();
+
+		public static PublicKeyInfo FromSpki(Asn1Node spki) {
+			Asn1Node alg = spki.Xd(0);
+			string oid = alg.Xd(0).Xa();
+			byte[] bits = spki.Xd(1).n(1);
+			PublicKeyInfo key;
+			if (oid == "1.2.840.113549.1.1.1") {
+				Asn1Node rsa = new Asn1Node(bits);
+				key = new RsaPublicKey(new KeyNumber(rsa.Xd(0).n(0)), new KeyNumber(rsa.Xd(1).n(0)));
+			} else if (oid == "1.2.840.10040.4.1") {
+				Asn1Node p = alg.Xd(1);
+				key = new DsaPublicKey(new DsaParameterSet(new KeyNumber(p.Xd(0).n(0)), new KeyNumber(p.Xd(1).n(0)), new KeyNumber(p.Xd(2).n(0))),
+					new KeyNumber(new Asn1Node(bits).n(0)));
+			} else if (oid == "1.2.840.10045.2.1") {
+				key = new EcPublicKey(alg.Xd(1).Xa(), bits);
+			} else if (oid == "1.3.101.112" || oid == "1.3.101.113") {
+				key = new EdPublicKey(oid == "1.3.101.112" ? 3 : 4, bits);
+			} else {
+				key = new OtherPublicKey(bits.Length * 8);
+			}
+			key.Encoded = spki.C;
+			return key;
+		}
+	}
+
+	internal sealed class OtherPublicKey : PublicKeyInfo {
+		private readonly int bits;
+		public OtherPublicKey(int bits) { this.bits = bits; }
+		public override int KeyBits() { return bits; }
+	}
+
+	internal sealed class RsaPublicKey : PublicKeyInfo {
+		private readonly KeyNumber modulus, exponent;
+		public RsaPublicKey(KeyNumber modulus, KeyNumber exponent) { this.modulus = modulus; this.exponent = exponent; }
+		/// <summary>The public exponent.</summary>
+		public KeyNumber Nu() { return exponent; }
+		/// <summary>The modulus.</summary>
+		public KeyNumber Nd() { return modulus; }
+		public override int KeyBits() { byte[] m = modulus.Bytes(); int b = m.Length * 8; for (int v = m[0]; v < 0x80 && b > 0; v <<= 1) b--; return b; }
+		public RSAParameters Parameters() { return new RSAParameters { Modulus = modulus.Bytes(), Exponent = exponent.Bytes() }; }
+		/// <summary>Verifies a PKCS#1 v1.5 signature over data with the named hash.</summary>
+		public bool Verify(byte[] data, byte[] signature, string hash) {
+			using (var rsa = new RSACryptoServiceProvider()) {
+				rsa.ImportParameters(Parameters());
+				return rsa.VerifyData(data, hash, signature);
+			}
+		}
+		/// <summary>Encrypts data with PKCS#1 v1.5 padding (the TLS RSA key exchange).</summary>
+		public byte[] Encrypt(byte[] data) {
+			using (var rsa = new RSACryptoServiceProvider()) {
+				rsa.ImportParameters(Parameters());
+				return rsa.Encrypt(data, false);
+			}
+		}
+	}
+
+	/// <summary>The DSA domain parameters p, q, g.</summary>
+	internal sealed class DsaParameterSet {
+		private readonly KeyNumber p, q, g;
+		public DsaParameterSet(KeyNumber p, KeyNumber q, KeyNumber g) { this.p = p; this.q = q; this.g = g; }
+		public KeyNumber NL() { return p; }
+		public KeyNumber Nj() { return q; }
+		public KeyNumber Nh() { return g; }
+	}
+
+	internal sealed class DsaPublicKey : PublicKeyInfo {
+		private readonly DsaParameterSet parameters;
+		private readonly KeyNumber y;
+		public DsaPublicKey(DsaParameterSet parameters, KeyNumber y) { this.parameters = parameters; this.y = y; }
+		public DsaParameterSet Ni() { return parameters; }
+		public KeyNumber Nf() { return y; }
+		public override int KeyBits() { return parameters.NL().Bytes().Length * 8; }
+	}
+
+	/// <summary>A point of an elliptic curve: x (C) and y (l).</summary>
+	internal sealed class EcPoint {
+		private readonly byte[] x, y;
+		public EcPoint(byte[] x, byte[] y) { this.x = x; this.y = y; }
+		public byte[] C() { return x; }
+		public byte[] l() { return y; }
+	}
+
+	internal sealed class EcPublicKey : PublicKeyInfo {
+		private readonly string curve;
+		private readonly EcPoint point;
+		public EcPublicKey(string curveOid, byte[] encodedPoint) {
+			curve = curveOid;
+			int n = (encodedPoint.Length - 1) / 2;
+			byte[] x = new byte[n], y = new byte[n];
+			Array.Copy(encodedPoint, 1, x, 0, n);
+			Array.Copy(encodedPoint, 1 + n, y, 0, n);
+			point = new EcPoint(x, y);
+		}
+		/// <summary>The curve's OID.</summary>
+		public string wB() { return curve; }
+		public EcPoint wN() { return point; }
+		public override int KeyBits() { return EcCurveHelper.Size(EcCurveHelper.v(curve)) * 8; }
+	}
+
+	/// <summary>An EdDSA curve: x() is its id (3 Ed25519, 4 Ed448).</summary>
+	internal sealed class EdCurve {
+		private readonly int id;
+		public EdCurve(int id) { this.id = id; }
+		public int x() { return id; }
+	}
+
+	internal sealed class EdPublicKey : PublicKeyInfo {
+		private readonly EdCurve curve;
+		private readonly byte[] key;
+		public EdPublicKey(int curveId, byte[] key) { curve = new EdCurve(curveId); this.key = key; }
+		public EdCurve C() { return curve; }
+		public byte[] q() { return key; }
+		public override int KeyBits() { return curve.x() == 3 ? 256 : 456; }
+	}
+
+	/// <summary>The named elliptic curves: ids 1 P-256, 2 P-384, 3 P-521.</summary>
+	internal static class EcCurveHelper {
+		public static int v(string oid) {
+			switch (oid) {
+			case "1.2.840.10045.3.1.7": return 1;
+			case "1.3.132.0.34": return 2;
+			case "1.3.132.0.35": return 3;
+			default: throw new ApiException(280, "Unsupported elliptic curve: " + oid);
+			}
+		}
+		/// <summary>The SSH name of a curve.</summary>
+		public static string r(int id) { return id == 1 ? "nistp256" : id == 2 ? "nistp384" : "nistp521"; }
+		public static int Size(int id) { return id == 1 ? 32 : id == 2 ? 48 : 66; }
+		/// <summary>A coordinate without its leading zeros.</summary>
+		public static byte[] I(byte[] value) { return new KeyNumber(value).Bytes(); }
+	}
+
+	/// <summary>An SSH public key blob: curve (pfw), EC point (u, D) or EdDSA key (s).</summary>
+	internal sealed class SshKeyBlob {
+		public int pfw;
+		public byte[] u, D, s;
+		/// <summary>The coordinate size of the curve.</summary>
+		public int r() { return EcCurveHelper.Size(pfw); }
+		/// <summary>A value left-padded with zeros to size bytes.</summary>
+		public static byte[] e(byte[] value, int size) {
+			if (value.Length >= size) return value;
+			byte[] r = new byte[size];
+			Array.Copy(value, 0, r, size - value.Length, value.Length);
+			return r;
+		}
+		/// <summary>The EC point, uncompressed (or compressed when asked).</summary>
+		public byte[] W(bool compressed) {
+			if (compressed) return Asn1Node.Concat(new byte[] { (byte)(2 + (D[D.Length - 1] & 1)) }, u);
+			return Asn1Node.Concat(new byte[] { 4 }, u, D);
+		}
+	}
+
+	/// <summary>Writes SSH wire data: length-prefixed strings and numbers.</summary>
+	internal sealed class SshWriter {
+		private readonly MemoryStream buffer = new MemoryStream();
+		/// <summary>Writes a string.</summary>
+		public void fG(string text) { fv(Encoding.UTF8.GetBytes(text ?? "")); }
+		/// <summary>Writes a byte string.</summary>
+		public void fv(byte[] data) { fj(data.Length); buffer.Write(data, 0, data.Length); }
+		/// <summary>Writes a 32-bit number.</summary>
+		public void fj(int value) { buffer.WriteByte((byte)(value >> 24)); buffer.WriteByte((byte)(value >> 16)); buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
+		/// <summary>Writes raw bytes.</summary>
+		public void C(byte[] data) { buffer.Write(data, 0, data.Length); }
+		/// <summary>The length written.</summary>
+		public int S() { return (int)buffer.Length; }
+		/// <summary>The bytes written.</summary>
+		public byte[] K() { return buffer.ToArray(); }
+	}
+}

@@ -1,0 +1,166 @@
+using System;
+using System.Collections.Generic;
+using System.Security.Cryptography.X509Certificates;
+
+namespace CloudStorage {
+	/// <summary>One access description of an authorityInfoAccess extension: W is its URI.</summary>
+	internal sealed class AccessDescription {
+		public string W = "";
+	}
+
+	/// <summary>A parsed CRL: e the hash of its issuer's name, m the signed part, g its signature algorithm,
+	/// v the signature, fnj the revoked serial numbers and p their revocation dates.</summary>
+	internal sealed class CrlInfo {
+		public string e = "";
+		public byte[] m = Constants.j;
+		public string g = "";
+		public byte[] v = Constants.j;
+		public ObjectList2 fnj = new ObjectList2();
+		public ObjectList2 p = new ObjectList2();
+
+		public void K(byte[] data) {
+			string text = System.Text.Encoding.ASCII.GetString(data);
+			int b = text.IndexOf("-----BEGIN X509 CRL-----", StringComparison.Ordinal);
+			if (b >= 0) {
+				int end = text.IndexOf("-----END X509 CRL-----", b, StringComparison.Ordinal);
+				data = Convert.FromBase64String(text.Substring(b + 24, end - b - 24).Replace("\r", "").Replace("\n", ""));
+			}
+			Asn1Node crl = new Asn1Node(data);
+			Asn1Node tbs = crl.Xd(0);
+			m = tbs.C;
+			g = crl.Xd(1).Xd(0).Xa();
+			v = crl.Xd(2).n(1);
+			int i = tbs.Xd(0).a() == 2 ? 1 : 0;
+			i++; // signature algorithm
+			e = ChainValidator.eG(CertEntry.NameText(tbs.Xd(i++), true));
+			i++; // thisUpdate
+			if (i < tbs.Xm() && (tbs.Xd(i).a() == 0x17 || tbs.Xd(i).a() == 0x18)) i++;
+			if (i < tbs.Xm() && tbs.Xd(i).a() == 0x30) {
+				Asn1Node revoked = tbs.Xd(i);
+				for (int r = 0; r < revoked.Xm(); r++) {
+					fnj.Add(revoked.Xd(r).Xd(0).n(0));
+					p.Add(revoked.Xd(r).Xd(1).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")));
+				}
+			}
+		}
+	}
+
+	/// <summary>The status of one certificate in an OCSP response: m 0 good, 1 revoked, 2 unknown; K the revocation time, p the reason.</summary>
+	internal sealed class OcspSingleResponse {
+		public int m;
+		public string K = "";
+		public int p;
+	}
+
+	/// <summary>An OCSP request for one certificate (U: the issuer's encoding, Y: the certificate's), and its response.</summary>
+	internal sealed class OcspRequest {
+		private CertEntry issuer, certificate;
+		private readonly ObjectList2 responses = new ObjectList2();
+
+		public void U(byte[] issuerDer) { issuer = new CertEntry(issuerDer); }
+		public void Y(byte[] certDer) { certificate = new CertEntry(certDer); }
+
+		/// <summary>The encoded OCSPRequest.</summary>
+		public byte[] H() {
+			byte[] keyBits = new Asn1Node(issuer.PublicKey().Encoded).Xd(1).n(1);
+			byte[] certId = Asn1Node.Sequence(
+				Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }),
+				Asn1Node.Encode(4, StringUtil2.p(7, certificate.IssuerDer())),
+				Asn1Node.Encode(4, StringUtil2.p(7, keyBits)),
+				Asn1Node.Encode(2, certificate.Serial()));
+			return Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(certId))));
+		}
+
+		/// <summary>Parses an OCSPResponse.</summary>
+		public void M(byte[] data) {
+			Asn1Node resp = new Asn1Node(data);
+			long status = resp.Xd(0).Int();
+			if (status != 0) throw new ApiException(280, "OCSP server returned an error status: " + status);
+			Asn1Node basic = new Asn1Node(resp.Xd(1).Xd(0).Xd(1).n(0));
+			Asn1Node tbs = basic.Xd(0);
+			int i = tbs.Xd(0).a() == 0xa0 ? 1 : 0;
+			Asn1Node list = tbs.Xd(i + 2);
+			responses.Clear();
+			for (int r = 0; r < list.Xm(); r++) {
+				Asn1Node status2 = list.Xd(r).Xd(1);
+				var single = new OcspSingleResponse { m = status2.a() & 0x1f };
+				if (single.m == 1) {
+					single.K = status2.Xd(0).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));
+					if (status2.Xm() > 1) single.p = (int)new Asn1Node(status2.Xd(1).n(0)).Int();
+				}
+				responses.Add(single);
+			}
+		}
+		/// <summary>The single responses.</summary>
+		public ObjectList2 g() { return responses; }
+	}
+
+	/// <summary>Verifies that a certificate chains, signature by signature, to a trusted root: one of the roots
+	/// given (p) or of the system's root store. v returns 0 when it does.</summary>
+	internal sealed class ChainVerifier {
+		private bool strict;
+		private readonly List<CertEntry> trusted = new List<CertEntry>();
+
+		public void J(bool value) { strict = value; }
+		public void p(ObjectList2 roots) { foreach (CertificateHandle h in roots) if (h.Entry() != null) trusted.Add(h.Entry()); }
+
+		/// <summary>0: trusted; 1: no trusted root; 2: a signature does not verify; 3: the usage is not allowed; 4: an issuer is no CA.</summary>
+		public int v(CertificateHandle chain, string usage, int flags) {
+			CertEntry current = chain.Entry();
+			if (current == null) return 1;
+			if (!string.IsNullOrEmpty(usage)) {
+				string eku = CertHelper.tQ(Extension(current, "2.5.29.37"));
+				if (eku.Length > 0 && eku.IndexOf(usage, StringComparison.Ordinal) < 0) return 3;
+			}
+			var pool = new List<CertEntry>(chain.Entries());
+			var roots = new List<CertEntry>(trusted);
+			try {
+				foreach (StoreLocation loc in new[] { StoreLocation.CurrentUser, StoreLocation.LocalMachine }) {
+					var store = new X509Store(StoreName.Root, loc);
+					store.Open(OpenFlags.ReadOnly);
+					foreach (X509Certificate2 c in store.Certificates) roots.Add(new CertEntry(c.RawData));
+					store.Close();
+				}
+			} catch (Exception) { }
+			for (int depth = 0; depth < 16; depth++) {
+				foreach (CertEntry r in roots) if (StringUtil2.mg(r.q(), current.q())) return 0;
+				CertEntry issuer = null;
+				foreach (CertEntry r in roots) if (StringUtil2.mg(r.SubjectDer(), current.IssuerDer()) && Verifies(current, r)) { issuer = r; break; }
+				if (issuer != null) return strict && depth > 0 && !IsCa(issuer) ? 4 : 0;
+				foreach (CertEntry c in pool) if (c != current && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { issuer = c; break; }
+				if (issuer == null) return 1;
+				if (!Verifies(current, issuer)) return 2;
+				if (strict && !IsCa(issuer)) return 4;
+				current = issuer;
+			}
+			return 1;
+		}
+
+		private static byte[] Extension(CertEntry c, string oid) {
+			foreach (CertExtension e in c.e()) if (e.GetName() == oid) return e.GetValue();
+			return Constants.j;
+		}
+		private static bool IsCa(CertEntry c) {
+			byte[] bc = Extension(c, "2.5.29.19");
+			if (bc.Length == 0) return c.o() != "3";
+			Asn1Node seq = new Asn1Node(bc);
+			return seq.Xm() > 0 && seq.Xd(0).a() == 1 && seq.Xd(0).n(0)[0] != 0;
+		}
+		/// <summary>True when issuer's key verifies the certificate's signature.</summary>
+		public static bool Verifies(CertEntry certificate, CertEntry issuer) {
+			return ChainValidator.VerifySignature(certificate.Tbs, certificate.SignatureOid(), certificate.Signature, issuer.PublicKey());
+		}
+	}
+
+	/// <summary>One certificate of a chain as the chain ordering reads it: U.C.p.v is its subject's encoding, U.C.itc.v its issuer's.</summary>
+	internal sealed class ChainElement {
+		public ChainRecord U;
+		public ChainElement(byte[] der) {
+			var entry = new CertEntry(der);
+			U = new ChainRecord { Der = der, C = new ChainTbs { p = new ChainName { v = entry.SubjectDer() }, itc = new ChainName { v = entry.IssuerDer() } } };
+		}
+	}
+	internal sealed class ChainRecord { public byte[] Der; public ChainTbs C; }
+	internal sealed class ChainTbs { public ChainName p, itc; }
+	internal sealed class ChainName { public byte[] v; }
+}

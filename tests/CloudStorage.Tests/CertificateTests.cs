@@ -1,0 +1,69 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using CloudStorage;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // Certificates made with openssl, read through the library's certificate classes.
+  public class CertificateTests {
+    internal static string OpenSsl(string dir, string args) {
+      var p = Process.Start(new ProcessStartInfo("openssl", args) { WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
+      string output = p.StandardOutput.ReadToEnd();
+      p.StandardError.ReadToEnd();
+      p.WaitForExit();
+      Assert.Equal(0, p.ExitCode);
+      return output.Trim();
+    }
+
+    internal static string MakeCertificate(string dir, string cn, string san) {
+      Directory.CreateDirectory(dir);
+      OpenSsl(dir, "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 30 -subj \"/C=US/O=Solre Test/CN=" + cn + "\"" +
+        (san == null ? "" : " -addext subjectAltName=" + san));
+      File.WriteAllText(Path.Combine(dir, "both.pem"), File.ReadAllText(Path.Combine(dir, "cert.pem")) + File.ReadAllText(Path.Combine(dir, "key.pem")));
+      return Path.Combine(dir, "both.pem");
+    }
+
+    [Fact]
+    public void ReadsPemAndDerAndChecksHostNames() {
+      string dir = Path.Combine(Path.GetTempPath(), "c18cert-" + Guid.NewGuid().ToString("N"));
+      try {
+        string pemFile = MakeCertificate(dir, "www.example.test", "DNS:www.example.test,DNS:*.files.example.test");
+        OpenSsl(dir, "x509 -in cert.pem -outform DER -out cert.der");
+        string sha1 = OpenSsl(dir, "x509 -in cert.pem -noout -fingerprint -sha1").Split('=')[1].Replace(":", "");
+        DateTime notAfter = DateTime.ParseExact(OpenSsl(dir, "x509 -in cert.pem -noout -enddate").Split('=')[1].Replace("  ", " "),
+          "MMM d HH:mm:ss yyyy 'GMT'", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AssumeUniversal);
+
+        // PEM file with its key (store type 6) through the sync family's Certificate2.
+        var pem = new Certificate2(6, pemFile, "", "*");
+        Assert.Equal("CN=www.example.test, O=Solre Test, C=US", pem.GetSubjectName());
+        Assert.Equal(pem.GetSubjectName(), pem.GetIssuerName());
+        Assert.Equal(notAfter.ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")), pem.GetNotAfter());
+        Assert.Equal(0, pem.CheckValidity());
+        Assert.True(pem.HasPrivateKey());
+        Assert.Equal("www.example.test, *.files.example.test", pem.GetSubjectAltNames());
+        Assert.Matches("^([0-9a-f]{2}:){19}[0-9a-f]{2}$", pem.GetSha1Thumbprint());
+
+        // DER bytes through the async family's CertificateHandle: the same certificate and thumbprint.
+        var der = new CertificateHandle(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
+        Assert.Equal(pem.GetSubjectName(), der.po());
+        Assert.Equal(sha1, der.vN());
+        Assert.Equal(pem.GetSerialHex(), der.vc());
+
+        // The chain check with the expected host: a listed name (and a wildcard one) passes, another does not.
+        string trusted = File.ReadAllText(pemFile);
+        var chain = new ObjectList2();
+        chain.Add(trusted);
+        string[] messages = new string[1], errors = new string[1];
+        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "a.files.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(275u, ChainValidator.C(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal("Server name does not match server certificate", errors[0]);
+        // Without the certificate among the trusted ones, the chain ends in an untrusted root.
+        Assert.Equal(HostNameMatcher.Q, ChainValidator.C(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+      } finally {
+        Directory.Delete(dir, true);
+      }
+    }
+  }
+}
