@@ -96,12 +96,10 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A regular expression (the XML declaration's attributes).</summary>
-	internal sealed class PatternMatcher {
+	internal sealed partial class PatternMatcher {
 		private readonly Regex regex;
 		public PatternMatcher(string pattern) { regex = new Regex(pattern); }
 		public PatternMatch v(string input) { return new PatternMatch(regex.Match(input ?? "")); }
-		/// <summary>Replaces every match of pattern in text.</summary>
-		public static string U(string text, string pattern, string replacement) { return Regex.Replace(text ?? "", pattern, replacement); }
 	}
 
 	internal sealed class PatternMatch {
