@@ -17,22 +17,16 @@ namespace CloudStorage {
 	/// <summary>The Amazon S3 back end of CloudTransferClient and of the Amazons3 component: path-style REST
 	/// calls on buckets and objects, signed by RequestSigner (Signature V4, service "s3"), XML answers read
 	/// by MarkupReader. The endpoint is the setting CloudStorageS3URL (environment variable, else the
-	/// appSettings key), else https://s3.amazonaws.com.</summary>
-	internal sealed class AmazonS3Transfer : GlacierRequestBase {
-		private readonly AmazonS3TransferEvents events;
+	/// appSettings key), else https://s3.amazonaws.com. ClientId and ClientSecret are the access key pair.</summary>
+	internal class AmazonS3Transfer : TransferProvider {
 		private readonly RequestSigner signer;
 		private readonly MarkupReader xml;
-		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
-		private string extraHeaders = "";
-		private bool overwrite;
-		private long startByte;
-		private Stream2 localStream;
+		private string region = "us-east-1", url = "";
 
-		public AmazonS3Transfer(AmazonS3TransferEvents events, object context) : base(events, context) {
-			this.events = events;
+		public AmazonS3Transfer(TransferEventsBase events, object context) : base(events, context) {
 			signer = new RequestSigner(context);
 			xml = new MarkupReader(null, this);
-			url = Setting("CloudStorageS3URL") ?? "https://s3.amazonaws.com";
+			url = (Setting("CloudStorageS3URL") ?? "https://s3.amazonaws.com").TrimEnd('/');
 		}
 
 		internal static string Setting(string key) {
@@ -42,25 +36,9 @@ namespace CloudStorage {
 #pragma warning restore 618
 		}
 
-		public void setClientId(string value) { accessKey = value ?? ""; }
-		public void setClientSecret(string value) { secretKey = value ?? ""; }
 		public void setRegion(string value) { region = string.IsNullOrEmpty(value) ? "us-east-1" : value; }
 		public string GetUrl() { return url; }
 		public void SetUrl(string value) { url = (value ?? "").TrimEnd('/'); }
-		public void setExtraHeaders(string value) { extraHeaders = value ?? ""; }
-		public void setOverwrite(bool value) { overwrite = value; }
-		public void setStartByte(long value) { startByte = value; }
-		public void setTimeout(int seconds) { SetTimeoutSeconds(seconds); }
-		public void setLocalFile(LocalPath value) { SetLocalFile(value == null ? "" : value.getValue()); }
-		public void setLocalStream(Stream2 value) { localStream = value; }
-		public void setUploadStream(Stream2 value) { SetUploadStream(value); }
-		public void setEncryptionPassword(string value) { encryptionPassword.SetText(value); }
-		public void setEncryptionKey(string value) { encryptionKey.SetText(value); }
-		public void setEncryptionIV(string value) { encryptionIV.SetText(value); }
-		/// <summary>Runs the CRLF-separated "name=value" config lines in turn.</summary>
-		public void applyConfigSettings(string settings) {
-			foreach (string line in (settings ?? "").Split(new[] { "\r\n", "\n" }, StringSplitOptions.RemoveEmptyEntries)) GetOrSetConfig(new ConfigLine(line));
-		}
 
 		protected internal override string GetHeaderValue(ConfigLine setting) {
 			if (setting.Is("URL")) {
@@ -90,56 +68,24 @@ namespace CloudStorage {
 
 		public void CreateBucket(string bucket) { Request("PUT", bucket, "", null, false); }
 
-		/// <summary>Puts an object: the upload stream when set, else the local file, else data. With an
-		/// encryption password or key the data is encrypted first.</summary>
+		/// <summary>Puts an object with the given bytes.</summary>
 		public void PutObject(string bucket, string key, byte[] data) {
-			byte[] body = data ?? StringUtil.pkc;
-			Stream2 stream = uploadStream;
-			if (IsEncryptionEnabled()) {
-				TextBuffer temp = new TextBuffer();
-				CreateTempFile(temp);
-				ByteBuffer plain = new ByteBuffer();
-				plain.Set(body);
-				try {
-					ProcessEncryption(temp.GetText(), true, plain, stream);
-					body = File.ReadAllBytes(temp.GetText());
-				} finally { DeleteTempFile(temp.GetText()); }
-				stream = null;
-			} else if (stream == null && localFile.GetLength() > 0) {
-				body = File.ReadAllBytes(localFile.GetText());
-			} else if (stream != null) {
-				MemoryStream m = new MemoryStream();
-				stream.H.CopyTo(m);
-				body = m.ToArray();
-			}
 			Stream2 saved = uploadStream;
-			SetUploadStream(null);
-			try { Request("PUT", bucket, key, body, false); } finally { SetUploadStream(saved); }
+			uploadStream = null;
+			try { Request("PUT", bucket, key, data ?? StringUtil.pkc, false); } finally { uploadStream = saved; }
 		}
 
-		/// <summary>Gets an object into the local stream, else the local file, else memory (returned).
-		/// StartByte above 0 asks for the rest of the object and appends it to the local file.</summary>
+		/// <summary>Gets an object's bytes (from StartByte on when it is above 0).</summary>
 		public byte[] GetObject(string bucket, string key) {
 			if (startByte > 0) AddRequestHeader("Range", "bytes=" + startByte + "-");
 			Request("GET", bucket, key, null, false);
-			byte[] body = GetResponseBody();
-			if (IsEncryptionEnabled()) {
-				TextBuffer temp = new TextBuffer();
-				CreateTempFile(temp);
-				ByteBuffer plain = new ByteBuffer();
-				try {
-					File.WriteAllBytes(temp.GetText(), body);
-					Stream2 saved = downloadStream;
-					SetDownloadStream(localStream);
-					try { ProcessEncryption(temp.GetText(), false, plain, null); } finally { SetDownloadStream(saved); }
-				} finally { DeleteTempFile(temp.GetText()); }
-				return plain.ToArray();
-			}
-			if (localStream != null) localStream.H.Write(body, 0, body.Length);
-			else if (localFile.GetLength() > 0) {
-				using (FileStream f = new FileStream(localFile.GetText(), startByte > 0 ? FileMode.Append : FileMode.Create)) f.Write(body, 0, body.Length);
-			}
-			return body;
+			return GetResponseBody();
+		}
+
+		public void DeleteBucket(string bucket) { Request("DELETE", bucket, "", null, false); }
+		public void CopyObject(string bucket, string key, string toBucket, string toKey) {
+			AddRequestHeader("x-amz-copy-source", "/" + bucket + "/" + TextFormat.UrlEncode(key).Replace("%2F", "/"));
+			Request("PUT", toBucket, toKey, null, false);
 		}
 
 		/// <summary>Throws ServiceException (404) when the object is missing.</summary>
@@ -155,15 +101,23 @@ namespace CloudStorage {
 				AddQueryParamIfSet("prefix", prefix);
 				AddQueryParamIfSet("delimiter", delimiter);
 				AddQueryParamIfSet("continuation-token", token);
-				Request("GET", bucket, "", null, true);
-				for (int i = 1; xml.HasXPathMatch("/ListBucketResult/Contents[" + i + "]"); i++) {
-					string item = "/ListBucketResult/Contents[" + i + "]/";
-					onItem(Text(item + "Key"), false, ByteArrayHelper.pK(Text(item + "Size")), Text(item + "LastModified"));
-				}
-				for (int i = 1; xml.HasXPathMatch("/ListBucketResult/CommonPrefixes[" + i + "]"); i++)
-					onItem(Text("/ListBucketResult/CommonPrefixes[" + i + "]/Prefix"), true, 0, "");
-				token = Text("/ListBucketResult/IsTruncated") == "true" ? Text("/ListBucketResult/NextContinuationToken") : "";
+				System.Collections.Generic.List<string[]> page = new System.Collections.Generic.List<string[]>();
+				token = ListPage(bucket, page);
+				foreach (string[] item in page) onItem(item[0], item[1] == "dir", ByteArrayHelper.pK(item[2]), item[3]);
 			} while (token.Length > 0);
+		}
+
+		/// <summary>One page (query parameters already added): {key, "file"|"dir", size, modified} items;
+		/// returns the continuation token, "" on the last page.</summary>
+		protected string ListPage(string bucket, System.Collections.Generic.List<string[]> page) {
+			Request("GET", bucket, "", null, true);
+			for (int i = 1; xml.HasXPathMatch("/ListBucketResult/Contents[" + i + "]"); i++) {
+				string item = "/ListBucketResult/Contents[" + i + "]/";
+				page.Add(new[] { Text(item + "Key"), "file", Text(item + "Size"), Text(item + "LastModified") });
+			}
+			for (int i = 1; xml.HasXPathMatch("/ListBucketResult/CommonPrefixes[" + i + "]"); i++)
+				page.Add(new[] { Text("/ListBucketResult/CommonPrefixes[" + i + "]/Prefix"), "dir", "0", "" });
+			return Text("/ListBucketResult/IsTruncated") == "true" ? Text("/ListBucketResult/NextContinuationToken") : "";
 		}
 
 		private string Text(string path) {
@@ -193,8 +147,8 @@ namespace CloudStorage {
 			byte[] data = body ?? StringUtil.pkc;
 			TextBuffer authorization = new TextBuffer();
 			signer.Reset();
-			signer.SetCredentials(accessKey, secretKey, "s3");
-			signer.Sign(false, method, region, path.ToString(), queryParams, requestHeaders, RequestSigner.Hex(System.Security.Cryptography.SHA256.Create().ComputeHash(data)), authorization);
+			signer.SetCredentials(clientId, clientSecret, "s3");
+			signer.Sign(false, method, realm.Length > 0 ? realm : region, path.ToString(), queryParams, requestHeaders, RequestSigner.Hex(System.Security.Cryptography.SHA256.Create().ComputeHash(data)), authorization);
 			SetAuthorization(authorization.GetText());
 			PublishRequestHeaders();
 			SetRequestData(data);
@@ -234,17 +188,20 @@ namespace CloudStorage {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			Split(path, bucket, key);
 			if (!overwrite && Exists(bucket.GetText(), key.GetText())) throw new ServiceException(608, "Item with the same name already exists.");
-			if (events != null) events.FireStartTransfer(0);
-			PutObject(bucket.GetText(), key.GetText(), null);
-			if (events != null) events.FireEndTransfer(0);
+			Start(0);
+			PutObject(bucket.GetText(), key.GetText(), ReadUpload());
+			End(0);
 		}
+		public void uploadFile(string folder, string name) { uploadFile(folder.TrimEnd('/') + "/" + name); }
+		/// <summary>S3 keeps every version when the bucket is versioned: a new version is a plain put.</summary>
+		public void uploadNewVersion(string path) { bool o = overwrite; overwrite = true; try { uploadFile(path); } finally { overwrite = o; } }
 
 		public void downloadFile(string path) {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			Split(path, bucket, key);
-			if (events != null) events.FireStartTransfer(1);
-			byte[] data = GetObject(bucket.GetText(), key.GetText());
-			if (events != null) { events.FireTransfer(1, data.Length, 100, data); events.FireEndTransfer(1); }
+			Start(1);
+			WriteDownload(GetObject(bucket.GetText(), key.GetText()));
+			End(1);
 		}
 
 		public void deleteFile(string path) {
@@ -253,39 +210,64 @@ namespace CloudStorage {
 			DeleteObject(bucket.GetText(), key.GetText());
 		}
 
-		/// <summary>A folder is the empty object "key/".</summary>
+		/// <summary>A folder is the empty object "key/"; a path naming only a bucket creates the bucket.</summary>
 		public void createFolder(string path) {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			Split(path, bucket, key);
 			if (key.GetLength() == 0) { CreateBucket(bucket.GetText()); return; }
 			PutObject(bucket.GetText(), key.GetText().TrimEnd('/') + "/", StringUtil.pkc);
 		}
+		public void createFolder(string parent, string name) { createFolder(parent.TrimEnd('/') + "/" + name); }
 
-		/// <summary>Deletes every object under the folder, then its marker.</summary>
+		/// <summary>Deletes every object under the folder, then its marker (a bare bucket: the bucket).</summary>
 		public void removeDirectory(string path) {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			Split(path, bucket, key);
-			string prefix = key.GetText().TrimEnd('/') + "/";
+			string prefix = key.GetLength() == 0 ? "" : key.GetText().TrimEnd('/') + "/";
 			System.Collections.Generic.List<string> keys = new System.Collections.Generic.List<string>();
 			ListObjects(bucket.GetText(), prefix, "", (name, isDir, size, modified) => keys.Add(name));
 			foreach (string k in keys) DeleteObject(bucket.GetText(), k);
-			if (!keys.Contains(prefix)) DeleteObject(bucket.GetText(), prefix);
+			if (prefix.Length == 0) DeleteBucket(bucket.GetText());
+			else if (!keys.Contains(prefix)) DeleteObject(bucket.GetText(), prefix);
 		}
 
+		public void listDirectory(string path) { listDirectory(path, false); }
 		/// <summary>Lists the buckets at the root, else the folder's items (all levels when recursive).</summary>
 		public void listDirectory(string path, bool recursive) {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			ParseBucketPath(path, bucket, key, true);
 			if (bucket.GetLength() == 0) {
-				ListBuckets(name => { if (events != null) events.FireDirList(name, true, 0, "", ""); });
+				ListBuckets(name => Item(name, true, 0, "", ""));
 				return;
 			}
 			string prefix = key.GetLength() == 0 ? "" : key.GetText().TrimEnd('/') + "/";
 			ListObjects(bucket.GetText(), prefix, recursive ? "" : "/", (name, isDir, size, modified) => {
 				if (name == prefix) return;
-				string shown = name.Substring(prefix.Length).TrimEnd('/');
-				if (events != null) events.FireDirList(shown, isDir || name.EndsWith("/"), size, modified, name);
+				Item(name.Substring(prefix.Length).TrimEnd('/'), isDir || name.EndsWith("/"), size, modified, name);
 			});
+		}
+
+		/// <summary>True when the object exists; its size and date go to getFileInfo().</summary>
+		public bool fileExists(string path) {
+			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
+			Split(path, bucket, key);
+			fileInfo.reset();
+			fileInfo.Name = key.GetText();
+			fileInfo.Exists = Exists(bucket.GetText(), key.GetText());
+			if (fileInfo.Exists) {
+				fileInfo.Size = ByteArrayHelper.pK(GetResponseHeader("Content-Length"));
+				fileInfo.Modified = GetResponseHeader("Last-Modified");
+			}
+			return fileInfo.Exists;
+		}
+
+		/// <summary>S3 has no rename: the object is copied to the new name, then deleted.</summary>
+		public void renameFile(string path, string newName) {
+			TextBuffer bucket = new TextBuffer(), key = new TextBuffer(), toBucket = new TextBuffer(), toKey = new TextBuffer();
+			Split(path, bucket, key);
+			Split(Sibling(path, newName), toBucket, toKey);
+			CopyObject(bucket.GetText(), key.GetText(), toBucket.GetText(), toKey.GetText());
+			DeleteObject(bucket.GetText(), key.GetText());
 		}
 
 		private bool Exists(string bucket, string key) {

@@ -51,6 +51,7 @@ namespace CloudStorage {
 		protected internal byte[] transferredRequestHeaders = StringUtil.pkc;
 		protected internal ByteBuffer transferredRequestBody = new ByteBuffer();
 		private bool transferredRequest;
+		private Certificate2 serverCertificate;
 		public string localHost { get; private set; } = "";
 
 		protected IAuthorizer(object owner) : base(owner) { }
@@ -63,6 +64,8 @@ namespace CloudStorage {
 		/// <summary>Each request has its own connection: nothing stays open between requests.</summary>
 		public void disconnect() { aborted = false; }
 		public void abort() { aborted = true; }
+		/// <summary>The TLS certificate the server showed on the last https request (null before one).</summary>
+		public Certificate2 getServerCertificate() { return serverCertificate; }
 
 		public virtual void FireLog(int level, string message, string logType) {
 			IAuthorizer parent = ownerArg as IAuthorizer;
@@ -142,6 +145,7 @@ namespace CloudStorage {
 			try {
 				if (method == "PUT" || method == "POST" || method == "PATCH") WriteBody(req);
 				using (HttpWebResponse resp = (HttpWebResponse)req.GetResponse()) ReadResponse(resp);
+				if (req.ServicePoint.Certificate != null) serverCertificate = new Certificate2(new CertEntry(req.ServicePoint.Certificate.GetRawCertData()));
 			} catch (WebException ex) {
 				HttpWebResponse resp = ex.Response as HttpWebResponse;
 				if (resp == null) throw new ServiceException(ex, 301, ex.Message);

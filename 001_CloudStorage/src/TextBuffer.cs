@@ -143,8 +143,8 @@ namespace CloudStorage {
 		public void Keep(int start, int end) { KeepRange(start, end); }
 		public void T(int start, int end) { KeepRange(start, end); }
 		public void SetRange(int start, int end) { KeepRange(start, end); }
-		/// <summary>Cuts the text to length chars.</summary>
-		public void SetPos(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
+		/// <summary>Moves the start to position start: the chars before it are dropped (AuthSigner strips scheme and host so).</summary>
+		public void SetPos(int start) { if (start > 0) C(start); }
 		public void Trim() { Set(sb.ToString().Trim()); }
 		public void TrimSpaces() { Set(sb.ToString().Trim(' ')); }
 		public void TrimChar(char c) { Set(sb.ToString().Trim(c)); }
