@@ -36,7 +36,8 @@ namespace CloudStorage {
 		public long ToLong() { return D(); }
 		public int ToInt() { return (int)D(); }
 		public int e() { return (int)D(); }
-		public byte[] ToByteArray() { return Encoding.UTF8.GetBytes(sb.ToString()); }
+		/// <summary>The text's bytes: one byte a char (the form Base64Decode leaves), UTF-8 when a char is wider.</summary>
+		public byte[] ToByteArray() { string s = sb.ToString(); foreach (char c in s) if (c > 0xFF) return Encoding.UTF8.GetBytes(s); return TextFormat.RawBytes(s); }
 		/// <summary>The text trimmed, as sent.</summary>
 		public string Normalize() { return sb.ToString().Trim(); }
 
@@ -61,8 +62,8 @@ namespace CloudStorage {
 		public void Clear() { sb.Clear(); }
 		public void clear() { sb.Clear(); }
 		public void n() { sb.Clear(); }
-		/// <summary>Base64-decodes the text in place (the bytes taken as UTF-8).</summary>
-		public void Base64Decode() { Set(Encoding.UTF8.GetString(Convert.FromBase64String(sb.ToString().Trim()))); }
+		/// <summary>Base64-decodes the text in place, one char a byte (a key stays binary).</summary>
+		public void Base64Decode() { byte[] d = Convert.FromBase64String(sb.ToString().Trim()); Set(TextFormat.Raw(d, 0, d.Length)); }
 
 		// ---- append ----
 		public void Append(string text) { sb.Append(text); }

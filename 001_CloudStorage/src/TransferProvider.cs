@@ -21,6 +21,7 @@ namespace CloudStorage {
 		protected int connectionMode;
 		protected Certificate2 clientCertificate, connectionSettings;
 		protected readonly RemoteFileInfo fileInfo = new RemoteFileInfo();
+		protected string baseUrl = "", user = "";
 
 		protected TransferProvider(TransferEventsBase events, object context) : base(events, context) { this.events = events; }
 
@@ -43,6 +44,28 @@ namespace CloudStorage {
 		public void setClientCertificate(Certificate2 value) { clientCertificate = value; }
 		public void setConnectionSettings(Certificate2 value) { connectionSettings = value; }
 		public RemoteFileInfo getFileInfo() { return fileInfo; }
+
+		/// <summary>The service's address and sign-in, where the client's own settings do not carry them.</summary>
+		protected internal override string GetHeaderValue(ConfigLine setting) {
+			if (setting.Is("URL")) { if (setting.IsGet()) return baseUrl; baseUrl = setting.GetValue().TrimEnd('/'); return ""; }
+			if (setting.Is("User")) { if (setting.IsGet()) return user; user = setting.GetValue(); return ""; }
+			if (setting.Is("Password")) { if (setting.IsGet()) return password; password = setting.GetValue(); return ""; }
+			return base.GetHeaderValue(setting);
+		}
+
+		/// <summary>Sends one request with the given header lines and body; the response stays for the caller.</summary>
+		protected void Call(string method, string url, string headers, byte[] body) {
+			SetRequestHeaderText(headers ?? "");
+			SetRequestData(body ?? StringUtil.pkc);
+			Send(method, url);
+		}
+
+		/// <summary>The path's segments URL-encoded, "/" kept.</summary>
+		protected static string EncodePath(string path) {
+			string[] parts = (path ?? "").Split('/');
+			for (int i = 0; i < parts.Length; i++) parts[i] = TextFormat.UrlEncode(parts[i]);
+			return string.Join("/", parts);
+		}
 
 		/// <summary>Runs the CRLF-separated "name=value" lines; names this back end does not know are skipped
 		/// (the lines are all of the client's settings, not only this back end's).</summary>
