@@ -7,14 +7,96 @@ namespace CloudStorage {
 	/// <summary>The sync family's OAuth 2.0 core (the base of OAuthClient2 and the engine of the Oauth
 	/// component): builds the authorization URL (state, scope, redirect URI, PKCE S256 or plain), takes the
 	/// code from the browser's redirect through the local WebServer, and exchanges it, or a refresh token,
-	/// at the token endpoint (application/x-www-form-urlencoded POST, JSON answer).</summary>
+	/// at the token endpoint (application/x-www-form-urlencoded POST, JSON answer). Grant types: 0 the code from
+	/// the browser through the local web server, 1 a code already given, 2 client credentials, 3 password. The
+	/// short names are the ones OAuthClient2 and ClientProfile call.</summary>
 	internal class mZA : IAuthorizer {
 		public string ClientId = "", ClientSecret = "", ServerAuthURL = "", ServerTokenURL = "", AuthorizationScope = "";
 		public string RedirectURI = "", WebServerHost = "127.0.0.1";
 		private string state = "", codeVerifier = "", accessToken = "", refreshToken = "", tokenType = "";
 		private int expiresIn, webServerPort, browserTimeout = 120, challengeEncoding = 2;
-		private bool usePkce;
+		private bool usePkce, interactive = true, includeEmptyRedirect, reuseWebServer, webServerSsl;
+		private int clientProfile, grantType;
+		private string authorizationCode = "", expiresAt = "", tokenTypeSetting = "Bearer", jwtXPath = "", username = "";
+		private string webServerResponse = "", webServerFailedResponse = "", idToken = "";
+		private Certificate2 webServerCertificate;
+		private WebServer activeServer;
 		private readonly ObjectList extraParams = new ObjectList();
+
+		// ---- the client's parameters, in the names OAuthClient2 and ClientProfile use ----
+		public void S(string clientId) { ClientId = clientId ?? ""; }
+		public void T(string clientSecret) { ClientSecret = clientSecret ?? ""; }
+		public void H(string scope) { AuthorizationScope = scope ?? ""; }
+		public void b(string authUrl) { ServerAuthURL = authUrl ?? ""; }
+		public void I(string tokenUrl) { ServerTokenURL = tokenUrl ?? ""; }
+		public void q(string redirectUri) { RedirectURI = redirectUri ?? ""; }
+		public void g(string refresh) { refreshToken = refresh ?? ""; }
+		/// <summary>The client profile: 0 application, 1 browser (2, device, is refused by ClientProfile).</summary>
+		public void W(int profile) { clientProfile = profile; }
+		public void p(int grant) { grantType = grant; }
+		/// <summary>The grant type.</summary>
+		public int I() { return grantType; }
+		/// <summary>The authorization code to exchange (grant type 1).</summary>
+		public void v(string code) { authorizationCode = code ?? ""; }
+		/// <summary>The refresh token the last exchange returned.</summary>
+		public string v() { return refreshToken; }
+		/// <summary>The code the last exchange used.</summary>
+		public string M() { return authorizationCode; }
+		/// <summary>When the access token expires (UTC, ISO 8601), set or as the last exchange reported.</summary>
+		public void C(string expiry) { expiresAt = expiry ?? ""; }
+		public string b() { return expiresAt; }
+		/// <summary>Whether a browser sign-in may run when no token can be had otherwise.</summary>
+		public void fj(bool value) { interactive = value; }
+		public string Z() { return tokenTypeSetting; }
+		public void Z(string value) { tokenTypeSetting = value ?? ""; }
+		public bool eS() { return includeEmptyRedirect; }
+		public void mH(bool value) { includeEmptyRedirect = value; }
+		public string et() { return username; }
+		public void mR(string value) { username = value ?? ""; }
+		public bool ef() { return reuseWebServer; }
+		public void mE(bool value) { reuseWebServer = value; }
+		public string eG() { return webServerFailedResponse; }
+		public void mv(string value) { webServerFailedResponse = value ?? ""; }
+		public string eI() { return webServerResponse; }
+		public void my(string value) { webServerResponse = value ?? ""; }
+		public void mk(Certificate2 certificate) { webServerCertificate = certificate; }
+		public bool eQ() { return webServerSsl; }
+		public void mf(bool value) { webServerSsl = value; }
+		/// <summary>True while the local web server listens.</summary>
+		public bool er() { return activeServer != null; }
+		/// <summary>Starts the local web server (kept until Qf).</summary>
+		public void QX() { if (activeServer == null) { activeServer = NewServer(); webServerPort = activeServer.Start(WebServerHost, webServerPort); } }
+		public void Qf() { if (activeServer != null) { activeServer.Stop(); activeServer = null; } }
+		/// <summary>The authorization URL (ClientProfile.BuildProfile).</summary>
+		public string QS() { return GetAuthorizationURL(); }
+		public string eb() { return jwtXPath; }
+		public void mS(string value) { jwtXPath = value ?? ""; }
+		/// <summary>The JSON payload of the last id_token (else access token) when it is a JWT.</summary>
+		public string ek() {
+			string jwt = idToken.Length > 0 ? idToken : accessToken;
+			string[] parts = jwt.Split('.');
+			if (parts.Length != 3) return "";
+			string b64 = parts[1].Replace('-', '+').Replace('_', '/');
+			b64 = b64.PadRight(b64.Length + (4 - b64.Length % 4) % 4, '=');
+			try { return Encoding.UTF8.GetString(Convert.FromBase64String(b64)); } catch (FormatException) { return ""; }
+		}
+		/// <summary>The payload value at the JWT XPath ("/json/name").</summary>
+		public string en() {
+			string payload = ek();
+			if (payload.Length == 0 || jwtXPath.Length == 0) return "";
+			JsonResponseReader json = new JsonResponseReader(null, this);
+			json.Parse(payload);
+			if (!json.HasPath(jwtXPath)) return "";
+			json.SelectPath(jwtXPath);
+			return json.GetValue().Trim('"');
+		}
+
+		private WebServer NewServer() {
+			if (webServerSsl) throw new ServiceException(601, "The local web server answers over plain HTTP on the loopback host only.");
+			WebServer server = new WebServer();
+			if (webServerResponse.Length > 0) server.ResponseText = webServerResponse;
+			return server;
+		}
 
 		public mZA(object owner, object context) : base(context ?? owner) { }
 
@@ -22,6 +104,8 @@ namespace CloudStorage {
 		public virtual void OA() {
 			state = codeVerifier = accessToken = refreshToken = tokenType = "";
 			expiresIn = 0; usePkce = false; challengeEncoding = 2;
+			authorizationCode = expiresAt = idToken = "";
+			interactive = true; grantType = 0; clientProfile = 0;
 			extraParams.Clear();
 		}
 
@@ -54,7 +138,7 @@ namespace CloudStorage {
 			StringBuilder url = new StringBuilder(ServerAuthURL);
 			url.Append(ServerAuthURL.IndexOf('?') >= 0 ? '&' : '?');
 			url.Append("response_type=code&client_id=").Append(TextFormat.UrlEncode(ClientId));
-			if (RedirectURI.Length > 0) url.Append("&redirect_uri=").Append(TextFormat.UrlEncode(RedirectURI));
+			if (RedirectURI.Length > 0 || includeEmptyRedirect) url.Append("&redirect_uri=").Append(TextFormat.UrlEncode(RedirectURI));
 			if (AuthorizationScope.Length > 0) url.Append("&scope=").Append(TextFormat.UrlEncode(AuthorizationScope));
 			url.Append("&state=").Append(state);
 			if (usePkce) {
@@ -75,10 +159,14 @@ namespace CloudStorage {
 		/// <summary>Interactive sign-in: listens for the browser's redirect on the local web server (the
 		/// redirect URI points at it), checks the state and exchanges the code.</summary>
 		public string fd(bool forceRefresh) {
-			if (!forceRefresh && accessToken.Length > 0) return accessToken;
+			if (!forceRefresh && accessToken.Length > 0 && !Expired()) return accessToken;
 			if (refreshToken.Length > 0) return RefreshAccessToken();
-			WebServer server = new WebServer();
-			int port = server.Start(WebServerHost, webServerPort);
+			if (grantType == 1 && authorizationCode.Length > 0) return ExchangeCode(authorizationCode);
+			if (grantType == 2) return PostToken(new StringBuilder("grant_type=client_credentials").Append(AuthorizationScope.Length > 0 ? "&scope=" + TextFormat.UrlEncode(AuthorizationScope) : ""));
+			if (grantType == 3) return PostToken(new StringBuilder("grant_type=password&username=").Append(TextFormat.UrlEncode(username)).Append("&password=").Append(TextFormat.UrlEncode(ClientSecret)));
+			if (!interactive) throw new ServiceException(816, "No access token, refresh token or code is at hand.");
+			WebServer server = activeServer ?? NewServer();
+			int port = activeServer != null ? webServerPort : server.Start(WebServerHost, webServerPort);
 			try {
 				if (RedirectURI.Length == 0) RedirectURI = "http://" + WebServerHost + ":" + port + "/";
 				FireLog(1, "Open " + GetAuthorizationURL() + " to sign in.", "Info");
@@ -89,10 +177,17 @@ namespace CloudStorage {
 				if (query.TryGetValue("error", out value)) throw new ServiceException(817, "Authorization refused: " + value);
 				if (!query.TryGetValue("state", out value) || value != state) throw new ServiceException(818, "The state of the redirect does not match the request.");
 				if (!query.TryGetValue("code", out value)) throw new ServiceException(816, "The redirect carried no authorization code.");
+				authorizationCode = value;
 				return ExchangeCode(value);
 			} finally {
-				server.Stop();
+				if (activeServer == null && !reuseWebServer) server.Stop();
+				else if (activeServer == null) activeServer = server;
 			}
+		}
+
+		private bool Expired() {
+			DateTime at;
+			return expiresAt.Length > 0 && DateTime.TryParse(expiresAt, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.AdjustToUniversal | System.Globalization.DateTimeStyles.AssumeUniversal, out at) && at <= DateTime.UtcNow;
 		}
 
 		/// <summary>Exchanges an authorization code at the token endpoint; returns the access token.</summary>
@@ -125,7 +220,9 @@ namespace CloudStorage {
 			string refresh = Field(json, "refresh_token");
 			if (refresh.Length > 0) refreshToken = refresh;
 			tokenType = Field(json, "token_type");
+			idToken = Field(json, "id_token");
 			int.TryParse(Field(json, "expires_in"), out expiresIn);
+			expiresAt = expiresIn > 0 ? DateTime.UtcNow.AddSeconds(expiresIn).ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", System.Globalization.CultureInfo.InvariantCulture) : "";
 			return accessToken;
 		}
 
