@@ -78,6 +78,9 @@ namespace CloudStorage {
 		/// <summary>Called with each block of a body as it is read (the JSON clients parse it as it comes).</summary>
 		protected internal virtual void PV(TextBuffer data) { FireLog(3, data.GetLength() + " chars read", "Info"); }
 
+		/// <summary>The Content-Type of the last response.</summary>
+		public string iu() { return GetResponseHeader("Content-Type"); }
+
 		public void AddQueryParam(string name, string value) { queryParams.Add(new NameValuePair(name, value)); }
 		public void AddQueryParamIfSet(string name, string value) { if (!string.IsNullOrEmpty(value)) AddQueryParam(name, value); }
 		public void AddQueryParamInt(string name, int value) { AddQueryParam(name, value.ToString()); }

@@ -12,9 +12,11 @@ namespace CloudStorage {
 		public int GetLength(string text) { return text == null ? 0 : text.Length; }
 		public int LengthOf(string text) { return GetLength(text); }
 		public int TextLength(string text) { return GetLength(text); }
+		public int I(string text) { return GetLength(text); }
 		/// <summary>Ordinal comparison; null sorts as "".</summary>
 		public int Compare(string a, string b) { return string.CompareOrdinal(a ?? "", b ?? ""); }
 		public int CompareStrings(string a, string b) { return Compare(a, b); }
+		public int r(string a, string b) { return Compare(a, b); }
 		public int CompareNoCase(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
 		public int CompareIgnoreCase(string a, string b) { return CompareNoCase(a, b); }
 
