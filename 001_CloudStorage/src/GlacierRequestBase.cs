@@ -7,7 +7,7 @@ namespace CloudStorage {
 	/// <summary>The sync family's REST request base (Glacier, the S3 transfer and the JSON service clients):
 	/// query parameters and request headers kept as lists, the local file and temp file of a transfer,
 	/// paged results that may accumulate, and the encryption of uploaded and downloaded data.</summary>
-	internal abstract class GlacierRequestBase : IAuthorizer {
+	internal abstract partial class GlacierRequestBase : IAuthorizer {
 		protected internal bool accumulateResults;
 		protected internal TextBuffer tempFile = new TextBuffer();
 		protected internal TextBuffer encodeBuffer = new TextBuffer();
@@ -68,6 +68,8 @@ namespace CloudStorage {
 				if (setting.IsGet()) return encryptionPassword.GetText();
 				encryptionPassword.SetText(setting.GetValue());
 				return "";
+			} else if (RestSetting(setting, out string rest)) {
+				return rest;
 			} else if (setting.Is("TransferredRequest")) {
 				if (setting.IsGet()) return GetTransferredRequest() ? "True" : "False";
 				SetTransferredRequest(setting.BoolValue());

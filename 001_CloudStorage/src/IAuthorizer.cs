@@ -52,6 +52,7 @@ namespace CloudStorage {
 		protected internal ByteBuffer transferredRequestBody = new ByteBuffer();
 		private bool transferredRequest;
 		private Certificate2 serverCertificate;
+		private ICredentials credentials;
 		public string localHost { get; private set; } = "";
 
 		protected IAuthorizer(object owner) : base(owner) { }
@@ -72,6 +73,8 @@ namespace CloudStorage {
 			if (parent != null && parent != this) parent.FireLog(level, message, logType);
 		}
 
+		/// <summary>Credentials for Digest, NTLM or Negotiate sign-in (null: none).</summary>
+		public void SetCredentials(ICredentials value) { credentials = value; }
 		public void SetRequestHeaderText(string text) { requestHeaderText = text ?? ""; }
 		public void SetAuthorization(string value) { authorization = value ?? ""; }
 		public string GetAuthorization() { return authorization; }
@@ -121,6 +124,7 @@ namespace CloudStorage {
 			req.Method = method;
 			req.AllowAutoRedirect = followRedirects != 0;
 			req.KeepAlive = false;
+			if (credentials != null) req.Credentials = credentials;
 			if (C() > 0) req.Timeout = req.ReadWriteTimeout = C() * 1000;
 			if (proxy.Server.Length > 0) {
 				WebProxy wp = new WebProxy(proxy.Server, proxy.Port);

@@ -17,8 +17,16 @@ namespace CloudStorage {
 		public int Compare(string a, string b) { return string.CompareOrdinal(a ?? "", b ?? ""); }
 		public int CompareStrings(string a, string b) { return Compare(a, b); }
 		public int r(string a, string b) { return Compare(a, b); }
+		public int v(string a, string b) { return Compare(a, b); }
 		public int CompareNoCase(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
 		public int CompareIgnoreCase(string a, string b) { return CompareNoCase(a, b); }
+
+		/// <summary>Runs a "name" or "name=value" config request through the component's whole chain.</summary>
+		public string C(string line) {
+			ConfigLine setting = new ConfigLine(line);
+			ITimeoutSettings component = this as ITimeoutSettings;
+			return component != null ? component.GetOrSetConfig(setting) : GetProperty(setting);
+		}
 
 		/// <summary>The charset that text is read and written in.</summary>
 		public string GetCharset() { return charset; }

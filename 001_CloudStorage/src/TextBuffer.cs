@@ -92,7 +92,8 @@ namespace CloudStorage {
 		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void eK(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
-		public void K(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
+		/// <summary>Sets the text to the formatted string (callers build each path afresh with it).</summary>
+		public void K(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		public void M(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		/// <summary>Appends uri with each char percent-encoded where encode[c] is true (chars below 128), and suffix.</summary>
 		public void FormatUri(string uri, bool[] encode, string suffix) {
@@ -159,9 +160,7 @@ namespace CloudStorage {
 		public void W() { Set(TextFormat.UrlDecode(sb.ToString())); }
 		public void Replace(string oldText, string newText) { if (!string.IsNullOrEmpty(oldText)) sb.Replace(oldText, newText ?? ""); }
 		public void replace(string oldText, string newText) { Replace(oldText, newText); }
-		/// <summary>Replaces a leading prefix with replacement.</summary>
-		public void S(string prefix, string replacement) {
-			if (!string.IsNullOrEmpty(prefix) && StartsWith(prefix)) { sb.Remove(0, prefix.Length); sb.Insert(0, replacement); }
-		}
+		/// <summary>Replaces every occurrence (callers turn "%2F" back into "/", "\\" into "/").</summary>
+		public void S(string oldText, string newText) { Replace(oldText, newText); }
 	}
 }

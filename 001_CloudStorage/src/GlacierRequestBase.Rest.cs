@@ -1,0 +1,220 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>The request half that the JSON service clients (TreeNodeBase and below) call in their short
+	/// names: query parameters gathered for the next request (Jm, JV, JJ, Jo), the sign-in scheme (QM: 0 Basic,
+	/// 3 none, 4 Digest, 5 NTLM/Negotiate, 6 Bearer), a(url, method, body) with the method codes 1 GET, 2 POST,
+	/// 3 HEAD, 4 OPTIONS, 5 PUT, 6 DELETE, 7 PATCH, the upload source (buffered data, temp file, upload stream
+	/// or local file) and the download target.</summary>
+	internal abstract partial class GlacierRequestBase {
+		private static readonly string[] Methods = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" };
+		protected internal ObjectList rda = new ObjectList();
+		protected internal TextBuffer rdf = new TextBuffer();
+		protected internal long rct;
+		protected internal bool rcr;
+		/// <summary>An upload is running (the next request keeps its parameters).</summary>
+		protected internal new bool N;
+		private string nextUrl = "", uploadFile = "";
+		private byte[] postData = StringUtil.pkc;
+		private int authScheme = 3, responseMode;
+		private string authUser = "", authPassword = "", authToken = "";
+		private bool encodeUrl = true;
+
+		/// <summary>Adds name=value to a parameter list (replacing an entry of that name when replace).</summary>
+		public void Aj(ObjectList list, string name, string value, bool replace) {
+			if (replace) for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) { ((NameValuePair)list[i]).SetValue(value); return; }
+			list.Add(new NameValuePair(name, value));
+		}
+		/// <summary>EncodeURL: whether chars that may not stand in a URL are percent-encoded before sending.</summary>
+		protected internal bool RestSetting(ConfigLine setting, out string result) {
+			result = "";
+			if (!setting.Is("EncodeURL")) return false;
+			if (setting.IsGet()) result = encodeUrl ? "True" : "False"; else encodeUrl = setting.BoolValue();
+			return true;
+		}
+
+		protected internal Stream2 rcy { get { return uploadStream; } set { uploadStream = value; } }
+
+		// ---- parameters of the next request ----
+		public void Jm(string name, string value) { rda.Add(new NameValuePair(name, value)); }
+		public void JV(string name, string value) { if (!string.IsNullOrEmpty(value)) Jm(name, value); }
+		public void JJ(string name, int value) { Jm(name, value.ToString()); }
+		public void Jo(string name, long value) { Jm(name, value.ToString()); }
+		public bool JX(ObjectList list, string name) {
+			for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) return true;
+			return false;
+		}
+		public void mR() { rda.Clear(); }
+		public void mS() { postData = StringUtil.pkc; }
+
+		// ---- checks and text helpers ----
+		/// <summary>Refuses an empty (or, with trim, blank) value with the message.</summary>
+		public void Z(string value, string message, bool trim) {
+			if (value == null || (trim ? value.Trim() : value).Length == 0) throw new ServiceException(202, message);
+		}
+		public void JB(string value, string message) { Z(value, message, true); }
+		/// <summary>The method code of a method name (def when unknown).</summary>
+		public int Y(string method, int def) {
+			int i = Array.IndexOf(Methods, (method ?? "").ToUpperInvariant());
+			return i > 0 ? i : def;
+		}
+		/// <summary>Compares the first count chars of a and b (0 when equal).</summary>
+		public int Y(string a, string b, int count) { return string.CompareOrdinal(a ?? "", 0, b ?? "", 0, count); }
+		public void g(string text, string separator, StringList result, bool trim, bool keepEmpty, bool clear) {
+			if (clear) result.Clear();
+			foreach (string part in (text ?? "").Split(new[] { separator }, StringSplitOptions.None)) {
+				string p = trim ? part.Trim() : part;
+				if (p.Length > 0 || keepEmpty) result.Add(p);
+			}
+		}
+		public void J(string text, string separator, StringList result) { SplitList(text, separator, result); }
+		public void T(StringList items, string separator, TextBuffer result) { JoinList(items, separator, result); }
+		/// <summary>The response body as text.</summary>
+		public void eb(TextBuffer result) { result.SetBytes(GetResponseBody()); }
+
+		// ---- sign-in ----
+		public void QM(int scheme) { authScheme = scheme; }
+		public virtual int GetAuthMechanism() { return authScheme; }
+		public void QQ(string user) { authUser = user ?? ""; }
+		public void Qd(string password) { authPassword = password ?? ""; }
+		public void Nj(string token) { authToken = token ?? ""; }
+
+		// ---- downloads ----
+		public void eJ(bool value) { SetDownloadMode(value); }
+		public void eu(bool value) { SetFollowRedirects(value ? 1 : 0); }
+		/// <summary>1: the body is data for the caller, not a document to parse.</summary>
+		public void Qy(int mode) { responseMode = mode; }
+		public void mA() { EndDownload(); }
+		/// <summary>Keeps the downloaded body in data and, with toLocal, writes it to the local file.</summary>
+		public void W(ByteBuffer data, bool toLocal) {
+			data.Set(GetResponseBody());
+			if (toLocal && downloadStream == null && localFile.GetLength() > 0) File.WriteAllBytes(localFile.GetText(), GetResponseBody());
+		}
+
+		// ---- uploads ----
+		public void my() { uploadFile = ""; }
+		/// <summary>The size of what will be uploaded: the local file, else the buffered data.</summary>
+		public long eI(ByteBuffer data) {
+			if (uploadStream != null) return -1;
+			if (localFile.GetLength() > 0) return new FileInfo2(localFile.GetText()).Length;
+			return data.Length();
+		}
+		public bool mk() { return IsEncryptionEnabled(); }
+		public void ea(TextBuffer path) { CreateTempFile(path); }
+		public void AB(string path, bool encrypt, ByteBuffer data, Stream2 stream) { ProcessEncryption(path, encrypt, data, stream); }
+		public long el(string path) { return new FileInfo2(path).Length; }
+		/// <summary>Whether the buffered data is the body: false when a temp file, the upload stream or the local
+		/// file is to be sent instead (the temp file path is kept for that).</summary>
+		public bool eh(string tempPath) {
+			if (!string.IsNullOrEmpty(tempPath)) { uploadFile = tempPath; return false; }
+			return uploadStream == null && localFile.GetLength() == 0;
+		}
+		public void eS(long length) { SetContentLength(length); }
+		public void mH() { uploadFile = ""; }
+		public void eM(string path) { DeleteTempFile(path); }
+		public void mq() { uploadFile = ""; }
+
+		// ---- the request ----
+		public void et(string url) { nextUrl = url ?? ""; }
+		public void C(byte[] data, int offset, int length) {
+			if (data == null || length <= 0) { postData = StringUtil.pkc; return; }
+			postData = new byte[length];
+			Array.Copy(data, offset, postData, 0, length);
+		}
+
+		/// <summary>Sends a request with body text (the upload source when body is "" on PUT or POST) and parses a
+		/// JSON answer into the content tree.</summary>
+		public void a(string url, int method, string body) { AL(url, method, body, true); }
+		public void AL(string url, int method, string body, bool parse) {
+			byte[] data = Encoding.UTF8.GetBytes(body ?? "");
+			WriteBody(url, method, data, data.Length, true);
+			if (parse && responseMode == 0 && GetResponseBody().Length > 0 && GetResponseHeader("Content-Type").Contains("json")) {
+				TextBuffer text = new TextBuffer();
+				eb(text);
+				PV(text);
+			}
+		}
+
+		/// <summary>Adds the gathered parameters to url and sends.</summary>
+		protected internal virtual void WriteBody(string url, int method, byte[] data, int length, bool finish) {
+			StringBuilder full = new StringBuilder(url);
+			for (int i = 0; i < rda.Count; i++) {
+				NameValuePair p = (NameValuePair)rda[i];
+				full.Append(i == 0 && url.IndexOf('?') < 0 ? '?' : '&').Append(TextFormat.UrlEncode(p.GetName())).Append('=').Append(TextFormat.UrlEncode(p.GetValue()));
+			}
+			try {
+				et(full.ToString());
+				C(data, 0, length);
+				D(method, finish);
+			} finally {
+				if (!N) mR();
+				mS();
+				EndWrite();
+			}
+		}
+
+		/// <summary>Performs the request set by et and C; an error answer with a body goes to ThrowRemoteException.</summary>
+		public void D(int method, bool finish) {
+			string name = method > 0 && method < Methods.Length ? Methods[method] : "GET";
+			string auth = "";
+			if (authScheme == 0 && authUser.Length > 0) auth = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(authUser + ":" + authPassword));
+			else if (authScheme == 6 && authToken.Length > 0) auth = authToken.StartsWith("Bearer ") ? authToken : "Bearer " + authToken;
+			else if (GetAuthorization().Length > 0) auth = GetAuthorization();
+			SetCredentials(authScheme == 4 || authScheme == 5 ? new NetworkCredential(authUser, authPassword) : null);
+			PublishRequestHeaders();
+			string savedAuth = GetAuthorization();
+			SetAuthorization(auth);
+			Stream2 savedStream = uploadStream;
+			FileStream temp = null;
+			try {
+				if ((name == "PUT" || name == "POST" || name == "PATCH") && postData.Length == 0) {
+					if (uploadFile.Length > 0) { temp = File.OpenRead(uploadFile); uploadStream = new Stream2(temp); SetContentLength(temp.Length); }
+					else if (uploadStream == null && localFile.GetLength() > 0) { temp = File.OpenRead(localFile.GetText()); uploadStream = new Stream2(temp); SetContentLength(temp.Length); }
+					if (uploadStream == null) SetRequestData(postData);
+				} else {
+					uploadStream = null;
+					SetRequestData(postData);
+				}
+				Send(name, encodeUrl ? EncodeUrl(nextUrl) : nextUrl);
+			} catch (ServiceException ex) {
+				if (GetResponseBody().Length > 0) {
+					TextBuffer text = new TextBuffer();
+					eb(text);
+					ThrowRemoteException(text);
+				}
+				throw new ServiceException(ex, ex.getCode(), ex.Message);
+			} finally {
+				uploadStream = savedStream;
+				if (temp != null) temp.Close();
+				SetAuthorization(savedAuth);
+			}
+		}
+
+		/// <summary>Percent-encodes the chars that may not stand in a URL (spaces, controls, non-ASCII); the rest,
+		/// escapes already made included, stays.</summary>
+		private static string EncodeUrl(string url) {
+			StringBuilder sb = new StringBuilder();
+			foreach (byte b in Encoding.UTF8.GetBytes(url))
+				if (b > 0x20 && b < 0x7F && b != (byte)'"' && b != (byte)'<' && b != (byte)'>' && b != (byte)'\\' && b != (byte)'^' && b != (byte)'`' && b != (byte)'{' && b != (byte)'|' && b != (byte)'}') sb.Append((char)b);
+				else sb.Append('%').Append(b.ToString("X2"));
+			return sb.ToString();
+		}
+
+		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
+		protected internal virtual void ThrowRemoteException(TextBuffer response) {
+			throw new ServiceException(600, response.GetLength() > 0 ? response.GetText() : GetStatusLine());
+		}
+		/// <summary>Ends a request's upload: the content length is forgotten.</summary>
+		protected internal virtual void EndWrite() { SetContentLength(-1); }
+	}
+
+	/// <summary>A local file's length (System.IO's FileInfo; the name FileInfo is the library's own).</summary>
+	internal sealed class FileInfo2 {
+		private readonly System.IO.FileInfo info;
+		public FileInfo2(string path) { info = new System.IO.FileInfo(path); }
+		public long Length { get { return info.Exists ? info.Length : 0; } }
+	}
+}
