@@ -22,6 +22,73 @@ namespace CloudStorage {
 		private int authScheme = 3, responseMode;
 		private string authUser = "", authPassword = "", authToken = "";
 		private bool encodeUrl = true;
+		private string otherHeaders = "", contentType = "", accessToken = "";
+		/// <summary>The byte range asked of a download ("first-last"), set by the client.</summary>
+		protected internal TextBuffer R = new TextBuffer();
+		/// <summary>Uploads go in fragments (resumable sessions).</summary>
+		protected internal bool rcv;
+		/// <summary>The fragment size of a fragmented upload.</summary>
+		protected internal int ChunkSize = 10 * 327680;
+		/// <summary>Pages of a listing accumulate.</summary>
+		protected internal bool m { get { return accumulateResults; } set { accumulateResults = value; } }
+
+		/// <summary>Extra request header lines ("Name: value\r\n...").</summary>
+		public void QG(string headers) { otherHeaders = headers ?? ""; }
+		public string iY() { return otherHeaders; }
+		public void er(string type) { contentType = type ?? ""; }
+		public string ig() { return contentType; }
+		public int tt() { return responseMode; }
+		/// <summary>The status code of the last response, as text.</summary>
+		public string iz() { return GetStatusCode().ToString(); }
+		public string eO(string header) { return GetResponseHeader(header); }
+		public int U(string a, string b, int count) { return Y(a, b, count); }
+		/// <summary>The Range value of a download: the client's range, else from StartByte on.</summary>
+		public void eG(TextBuffer range) { range.SetText("bytes=" + (R.GetLength() > 0 ? R.GetText() : rct + "-")); }
+		/// <summary>Before a plain request: no download, no expected length, no fragments.</summary>
+		public void H(bool download, long length, bool fragments) { SetDownloadMode(download); SetContentLength(length); }
+		/// <summary>Before a download of a known size.</summary>
+		public void T(bool download, long size) { SetDownloadMode(download); }
+		public virtual string GetAccessToken() { return accessToken; }
+		public virtual void SetAccessToken(string token) { accessToken = token ?? ""; }
+
+		/// <summary>Sends the upload source (temp file, upload stream, local file, else data) from StartByte on
+		/// in fragments of ChunkSize: OnFragmentSent sends each and moves StartByte; FireFragmentComplete may cancel.</summary>
+		public void q(long length, ByteBuffer data, string tempPath) {
+			Stream source;
+			if (!string.IsNullOrEmpty(tempPath)) source = File.OpenRead(tempPath);
+			else if (uploadStream != null) source = uploadStream.H;
+			else if (localFile.GetLength() > 0) source = File.OpenRead(localFile.GetText());
+			else source = new MemoryStream(data.ToArray());
+			bool owned = source != (uploadStream == null ? null : uploadStream.H);
+			try {
+				int count = (int)((length + ChunkSize - 1) / ChunkSize);
+				byte[] buffer = new byte[ChunkSize];
+				for (int index = 1; rct < length; index++) {
+					if (source.CanSeek) source.Seek(rct, SeekOrigin.Begin);
+					int n = 0, r;
+					while (n < buffer.Length && (r = source.Read(buffer, n, (int)Math.Min(buffer.Length - n, length - rct - n))) > 0) n += r;
+					if (n == 0) break;
+					ByteBuffer fragment = new ByteBuffer();
+					fragment.SetBytes(buffer, n);
+					long before = rct;
+					OnFragmentSent(fragment, length);
+					if (rct <= before) rct = before + n;
+					bool[] cancel = { false };
+					FireFragmentComplete(index, count, cancel);
+					if (cancel[0]) throw new ServiceException(610, "The upload was canceled.");
+				}
+			} finally {
+				if (owned) source.Close();
+			}
+		}
+		/// <summary>Sends one fragment: a PUT of its bytes with their Content-Range.</summary>
+		protected internal virtual void OnFragmentSent(ByteBuffer fragment, long total) {
+			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
+			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
+		}
+		public virtual void FireFragmentComplete(int fragment, int count, bool[] cancel) {
+			FireLog(2, "Fragment " + fragment + " of " + count + " sent.", "Info");
+		}
 
 		/// <summary>Adds name=value to a parameter list (replacing an entry of that name when replace).</summary>
 		public void Aj(ObjectList list, string name, string value, bool replace) {
@@ -130,13 +197,16 @@ namespace CloudStorage {
 		public void a(string url, int method, string body) { AL(url, method, body, true); }
 		public void AL(string url, int method, string body, bool parse) {
 			byte[] data = Encoding.UTF8.GetBytes(body ?? "");
-			WriteBody(url, method, data, data.Length, true);
+			SendRequestBody(url, method, data, data.Length, true);
 			if (parse && responseMode == 0 && GetResponseBody().Length > 0 && GetResponseHeader("Content-Type").Contains("json")) {
 				TextBuffer text = new TextBuffer();
 				eb(text);
 				PV(text);
 			}
 		}
+
+		/// <summary>Sends a request body (the name some clients override; WriteBody is the other).</summary>
+		protected internal virtual void SendRequestBody(string url, int method, byte[] data, int length, bool finish) { WriteBody(url, method, data, length, finish); }
 
 		/// <summary>Adds the gathered parameters to url and sends.</summary>
 		protected internal virtual void WriteBody(string url, int method, byte[] data, int length, bool finish) {
@@ -152,7 +222,7 @@ namespace CloudStorage {
 			} finally {
 				if (!N) mR();
 				mS();
-				EndWrite();
+				ResetFlags();
 			}
 		}
 
@@ -162,9 +232,12 @@ namespace CloudStorage {
 			string auth = "";
 			if (authScheme == 0 && authUser.Length > 0) auth = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(authUser + ":" + authPassword));
 			else if (authScheme == 6 && authToken.Length > 0) auth = authToken.StartsWith("Bearer ") ? authToken : "Bearer " + authToken;
+			else if (accessToken.Length > 0) auth = accessToken.StartsWith("Bearer ") || accessToken.StartsWith("Basic ") ? accessToken : "Bearer " + accessToken;
 			else if (GetAuthorization().Length > 0) auth = GetAuthorization();
 			SetCredentials(authScheme == 4 || authScheme == 5 ? new NetworkCredential(authUser, authPassword) : null);
 			PublishRequestHeaders();
+			if (contentType.Length > 0 && (name == "PUT" || name == "POST" || name == "PATCH")) AddHeaderLine("Content-Type: " + contentType);
+			if (otherHeaders.Length > 0) AddHeaderLine(otherHeaders);
 			string savedAuth = GetAuthorization();
 			SetAuthorization(auth);
 			Stream2 savedStream = uploadStream;
@@ -183,7 +256,7 @@ namespace CloudStorage {
 				if (GetResponseBody().Length > 0) {
 					TextBuffer text = new TextBuffer();
 					eb(text);
-					ThrowRemoteException(text);
+					ThrowServerError(text);
 				}
 				throw new ServiceException(ex, ex.getCode(), ex.Message);
 			} finally {
@@ -191,6 +264,12 @@ namespace CloudStorage {
 				if (temp != null) temp.Close();
 				SetAuthorization(savedAuth);
 			}
+		}
+
+		private void AddHeaderLine(string lines) {
+			string text = GetRequestHeaderText();
+			if (text.Length > 0 && !text.EndsWith("\n")) text += "\r\n";
+			SetRequestHeaderText(text + lines.TrimEnd('\r', '\n') + "\r\n");
 		}
 
 		/// <summary>Percent-encodes the chars that may not stand in a URL (spaces, controls, non-ASCII); the rest,
@@ -202,6 +281,11 @@ namespace CloudStorage {
 				else sb.Append('%').Append(b.ToString("X2"));
 			return sb.ToString();
 		}
+
+		/// <summary>An error answer's body (the name some clients override; ThrowRemoteException is the other).</summary>
+		protected internal virtual void ThrowServerError(TextBuffer response) { ThrowRemoteException(response); }
+		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
+		protected internal virtual void ResetFlags() { EndWrite(); }
 
 		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
 		protected internal virtual void ThrowRemoteException(TextBuffer response) {

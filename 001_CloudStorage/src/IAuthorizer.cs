@@ -76,6 +76,7 @@ namespace CloudStorage {
 		/// <summary>Credentials for Digest, NTLM or Negotiate sign-in (null: none).</summary>
 		public void SetCredentials(ICredentials value) { credentials = value; }
 		public void SetRequestHeaderText(string text) { requestHeaderText = text ?? ""; }
+		public string GetRequestHeaderText() { return requestHeaderText; }
 		public void SetAuthorization(string value) { authorization = value ?? ""; }
 		public string GetAuthorization() { return authorization; }
 		public void SetRequestData(byte[] data) { requestData = data ?? StringUtil.pkc; contentLength = requestData.Length; }
