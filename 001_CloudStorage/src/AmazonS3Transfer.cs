@@ -12,6 +12,10 @@ namespace CloudStorage {
 		public int getLength() { return value.Length; }
 		public void clear() { value = ""; }
 		public void copyFrom(LocalPath other) { value = other == null ? "" : other.value; }
+		public int v() { return value.Length; }
+		public string a() { return value; }
+		/// <summary>Appends text to the name.</summary>
+		public void U(string text) { value += text ?? ""; }
 	}
 
 	/// <summary>The Amazon S3 back end of CloudTransferClient and of the Amazons3 component: path-style REST

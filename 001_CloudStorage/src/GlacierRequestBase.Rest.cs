@@ -48,6 +48,10 @@ namespace CloudStorage {
 		public void H(bool download, long length, bool fragments) { SetDownloadMode(download); SetContentLength(length); }
 		/// <summary>Before a download of a known size.</summary>
 		public void T(bool download, long size) { SetDownloadMode(download); }
+		private string requestBody = "";
+		/// <summary>The body text of the next request.</summary>
+		public virtual void SetRequestBody(string body) { requestBody = body ?? ""; }
+		public virtual string GetRequestBody() { return requestBody; }
 		public virtual string GetAccessToken() { return accessToken; }
 		public virtual void SetAccessToken(string token) { accessToken = token ?? ""; }
 
@@ -81,8 +85,10 @@ namespace CloudStorage {
 				if (owned) source.Close();
 			}
 		}
+		/// <summary>Sends one fragment (the name some clients override; UploadSessionChunk is the other).</summary>
+		protected internal virtual void OnFragmentSent(ByteBuffer fragment, long total) { UploadSessionChunk(fragment, total); }
 		/// <summary>Sends one fragment: a PUT of its bytes with their Content-Range.</summary>
-		protected internal virtual void OnFragmentSent(ByteBuffer fragment, long total) {
+		protected internal virtual void UploadSessionChunk(ByteBuffer fragment, long total) {
 			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
@@ -104,6 +110,14 @@ namespace CloudStorage {
 		}
 
 		protected internal Stream2 rcy { get { return uploadStream; } set { uploadStream = value; } }
+		/// <summary>The download stream.</summary>
+		protected internal Stream2 rcx { get { return downloadStream; } set { downloadStream = value; } }
+		private readonly LocalPath localName = new LocalPath();
+		/// <summary>The local file's name, to be changed in place and set back with Pu.</summary>
+		protected internal LocalPath rcq { get { if (localName.getValue() != localFile.GetText()) localName.setValue(localFile.GetText()); return localName; } }
+		public void Pu(LocalPath name) { localFile.SetText(name.getValue()); }
+		/// <summary>The timeout in seconds.</summary>
+		public void VE(int seconds) { SetTimeoutSeconds(seconds); }
 
 		// ---- parameters of the next request ----
 		public void Jm(string name, string value) { rda.Add(new NameValuePair(name, value)); }
@@ -206,7 +220,8 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Sends a request body (the name some clients override; WriteBody is the other).</summary>
-		protected internal virtual void SendRequestBody(string url, int method, byte[] data, int length, bool finish) { WriteBody(url, method, data, length, finish); }
+		protected internal virtual void SendRequestBody(string url, int method, byte[] data, int length, bool finish) { SendRequestContent(url, method, data, length, finish); }
+		protected internal virtual void SendRequestContent(string url, int method, byte[] data, int length, bool finish) { WriteBody(url, method, data, length, finish); }
 
 		/// <summary>Adds the gathered parameters to url and sends.</summary>
 		protected internal virtual void WriteBody(string url, int method, byte[] data, int length, bool finish) {
@@ -283,9 +298,11 @@ namespace CloudStorage {
 		}
 
 		/// <summary>An error answer's body (the name some clients override; ThrowRemoteException is the other).</summary>
-		protected internal virtual void ThrowServerError(TextBuffer response) { ThrowRemoteException(response); }
+		protected internal virtual void ThrowServerError(TextBuffer response) { HandleServerError(response); }
+		protected internal virtual void HandleServerError(TextBuffer response) { ThrowRemoteException(response); }
 		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
-		protected internal virtual void ResetFlags() { EndWrite(); }
+		protected internal virtual void ResetFlags() { ResetRequestFlags(); }
+		protected internal virtual void ResetRequestFlags() { EndWrite(); }
 
 		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
 		protected internal virtual void ThrowRemoteException(TextBuffer response) {
