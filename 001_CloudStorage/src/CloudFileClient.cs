@@ -529,11 +529,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.WriteRaw("fileId", multipartFileId);
       HeaderWriter.K("partSha1Array");
       HeaderWriter.jM();
-      PartInfo part = null;
+      B2PartInfo part = null;
       // The SHA1 values are written in the order the parts were listed.
       for (int i = 0; i < partList.Count; i++) 
       {
-        part = (PartInfo)partList[i];
+        part = (B2PartInfo)partList[i];
         HeaderWriter.b(part.x(), 2);
       }
       HeaderWriter.jV();
@@ -740,7 +740,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       base.N = true;
       this.mR();
 
-      FileInfo info = new FileInfo();
+      B2FileInfo info = new B2FileInfo();
       TextBuffer url = new TextBuffer();
       GetFileInfo(fileId, info);
       BuildApiUrl("b2_delete_file_version", url);
@@ -859,7 +859,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     this.Z(fileId, "FileId must be specified when calling this method.", true);
 
-    FileInfo info = new FileInfo();
+    B2FileInfo info = new B2FileInfo();
     GetFileInfo(fileId, info);
 
     files.Clear();
@@ -1227,7 +1227,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
 
 
-  private void GetFileInfo(string fileId, FileInfo info) 
+  private void GetFileInfo(string fileId, B2FileInfo info) 
   {
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
@@ -1576,7 +1576,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.AppendIndex("/json/files", i);
       filePath.I(base.NodePath());
 
-      FileInfo file = new FileInfo();
+      B2FileInfo file = new B2FileInfo();
       this.ParseFileEntry(filePath.M(), file);
       files.Add(file);
       FireFileList(file.W(), file.T(), file.v(), file.I(), file.H(), file.S(), file.C(), file.q(), file.b());
@@ -1590,7 +1590,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
 
 
-  private void ParseFileEntry(string path, FileInfo file) 
+  private void ParseFileEntry(string path, B2FileInfo file) 
   {
     if (this.PathExistsWithSuffix(path, "/bucketId")) 
     {
@@ -1671,7 +1671,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.AppendIndex("/json/parts", i);
       partPath.I(base.NodePath());
 
-      PartInfo part = new PartInfo();
+      B2PartInfo part = new B2PartInfo();
       if (this.PathExistsWithSuffix(partPath.M(), "/uploadTimestamp")) 
       {
         part.g(ReadLong());

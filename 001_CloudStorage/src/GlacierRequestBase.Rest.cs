@@ -29,6 +29,31 @@ namespace CloudStorage {
 		protected internal bool rcv;
 		/// <summary>The fragment size of a fragmented upload.</summary>
 		protected internal int ChunkSize = 10 * 327680;
+		/// <summary>The fragment size a client keeps itself (-1: not known yet).</summary>
+		protected internal int E = -1;
+		protected internal bool rde;
+		/// <summary>Request headers of the next request (name, value).</summary>
+		protected internal ObjectList rcz = new ObjectList();
+		public void q(string name, string value) { rcz.Add(new NameValuePair(name, value)); }
+		public void JY(string name, string value) { if (!string.IsNullOrEmpty(value)) q(name, value); }
+		public void S(string name, int value) { q(name, value.ToString()); }
+		public void U(bool send, string name, int value) { if (send) JJ(name, value); }
+		public void e(bool send, string name, string value) { if (send) Jm(name, value); }
+		/// <summary>The explicit Authorization value ("" clears it).</summary>
+		public void NB(string value) { SetAuthorization(value); }
+		/// <summary>The digest (algorithm "sha1", "md5", "sha256") of the file at path, else of data, else of
+		/// the body; hex (upper-case when upper) or base64.</summary>
+		public void P(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) {
+			byte[] bytes = !string.IsNullOrEmpty(path) ? File.ReadAllBytes(path) : data != null && data.Length() > 0 ? data.ToArray() : body == null ? StringUtil.pkc : body.ToArray();
+			using (System.Security.Cryptography.HashAlgorithm h = algorithm == "md5" ? (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.MD5.Create()
+				: algorithm == "sha256" ? System.Security.Cryptography.SHA256.Create() : (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.SHA1.Create()) {
+				byte[] digest = h.ComputeHash(bytes);
+				string hex = RequestSigner.Hex(digest);
+				result.SetText(base64 ? Convert.ToBase64String(digest) : upper ? hex.ToUpperInvariant() : hex);
+			}
+		}
+		public virtual int GetFragmentSize() { return ChunkSize; }
+		public virtual void SetFragmentSize(int size) { if (size <= 0) throw new ServiceException(202, "FragmentSize must be greater than 0."); ChunkSize = size; }
 		/// <summary>Pages of a listing accumulate.</summary>
 		protected internal bool m { get { return accumulateResults; } set { accumulateResults = value; } }
 
@@ -65,8 +90,9 @@ namespace CloudStorage {
 			else source = new MemoryStream(data.ToArray());
 			bool owned = source != (uploadStream == null ? null : uploadStream.H);
 			try {
-				int count = (int)((length + ChunkSize - 1) / ChunkSize);
-				byte[] buffer = new byte[ChunkSize];
+				int chunk = GetFragmentSize() > 0 ? GetFragmentSize() : ChunkSize;
+				int count = (int)((length + chunk - 1) / chunk);
+				byte[] buffer = new byte[chunk];
 				for (int index = 1; rct < length; index++) {
 					if (source.CanSeek) source.Seek(rct, SeekOrigin.Begin);
 					int n = 0, r;
@@ -88,7 +114,8 @@ namespace CloudStorage {
 		/// <summary>Sends one fragment (the name some clients override; UploadSessionChunk is the other).</summary>
 		protected internal virtual void OnFragmentSent(ByteBuffer fragment, long total) { UploadSessionChunk(fragment, total); }
 		/// <summary>Sends one fragment: a PUT of its bytes with their Content-Range.</summary>
-		protected internal virtual void UploadSessionChunk(ByteBuffer fragment, long total) {
+		protected internal virtual void UploadSessionChunk(ByteBuffer fragment, long total) { UploadPartWithRetry(fragment, total); }
+		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) {
 			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
@@ -299,10 +326,12 @@ namespace CloudStorage {
 
 		/// <summary>An error answer's body (the name some clients override; ThrowRemoteException is the other).</summary>
 		protected internal virtual void ThrowServerError(TextBuffer response) { HandleServerError(response); }
-		protected internal virtual void HandleServerError(TextBuffer response) { ThrowRemoteException(response); }
+		protected internal virtual void HandleServerError(TextBuffer response) { ParseErrorResponse(response); }
+		protected internal virtual void ParseErrorResponse(TextBuffer response) { ThrowRemoteException(response); }
 		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
 		protected internal virtual void ResetFlags() { ResetRequestFlags(); }
-		protected internal virtual void ResetRequestFlags() { EndWrite(); }
+		protected internal virtual void ResetRequestFlags() { ResetRequestState(); }
+		protected internal virtual void ResetRequestState() { rcz.Clear(); EndWrite(); }
 
 		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
 		protected internal virtual void ThrowRemoteException(TextBuffer response) {

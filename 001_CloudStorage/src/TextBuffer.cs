@@ -81,6 +81,7 @@ namespace CloudStorage {
 		public void ed(char c) { sb.Append(c); }
 		public void AppendChar(char c) { sb.Append(c); }
 		public void AppendInt(int value) { sb.Append(value); }
+		public void Y(long value) { sb.Append(value); }
 		public void AppendLong(long value) { sb.Append(value); }
 		public void AppendNumber(long value) { sb.Append(value); }
 		public void W(long value) { sb.Append(value); }
