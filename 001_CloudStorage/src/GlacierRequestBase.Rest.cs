@@ -22,7 +22,7 @@ namespace CloudStorage {
 		private int authScheme = 3, responseMode;
 		private string authUser = "", authPassword = "", authToken = "";
 		private bool encodeUrl = true;
-		private string otherHeaders = "", contentType = "", accessToken = "";
+		private string otherHeaders = "", accessToken = "";
 		/// <summary>The byte range asked of a download ("first-last"), set by the client.</summary>
 		protected internal TextBuffer R = new TextBuffer();
 		/// <summary>Uploads go in fragments (resumable sessions).</summary>
@@ -60,8 +60,8 @@ namespace CloudStorage {
 		/// <summary>Extra request header lines ("Name: value\r\n...").</summary>
 		public void QG(string headers) { otherHeaders = headers ?? ""; }
 		public string iY() { return otherHeaders; }
-		public void er(string type) { contentType = type ?? ""; }
-		public string ig() { return contentType; }
+		public void er(string type) { SetContentType(type); }
+		public string ig() { return GetContentType(); }
 		public int tt() { return responseMode; }
 		/// <summary>The status code of the last response, as text.</summary>
 		public string iz() { return GetStatusCode().ToString(); }
@@ -115,7 +115,8 @@ namespace CloudStorage {
 		protected internal virtual void OnFragmentSent(ByteBuffer fragment, long total) { UploadSessionChunk(fragment, total); }
 		/// <summary>Sends one fragment: a PUT of its bytes with their Content-Range.</summary>
 		protected internal virtual void UploadSessionChunk(ByteBuffer fragment, long total) { UploadPartWithRetry(fragment, total); }
-		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) {
+		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) { OnChunkReceived(fragment, total); }
+		protected internal virtual void OnChunkReceived(ByteBuffer fragment, long total) {
 			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
@@ -278,7 +279,6 @@ namespace CloudStorage {
 			else if (GetAuthorization().Length > 0) auth = GetAuthorization();
 			SetCredentials(authScheme == 4 || authScheme == 5 ? new NetworkCredential(authUser, authPassword) : null);
 			PublishRequestHeaders();
-			if (contentType.Length > 0 && (name == "PUT" || name == "POST" || name == "PATCH")) AddHeaderLine("Content-Type: " + contentType);
 			if (otherHeaders.Length > 0) AddHeaderLine(otherHeaders);
 			string savedAuth = GetAuthorization();
 			SetAuthorization(auth);
@@ -339,6 +339,46 @@ namespace CloudStorage {
 		}
 		/// <summary>Ends a request's upload: the content length is forgotten.</summary>
 		protected internal virtual void EndWrite() { SetContentLength(-1); }
+	}
+
+	/// <summary>The same request half under the readable names SharingClient calls.</summary>
+	internal abstract partial class GlacierRequestBase {
+		private readonly TextBuffer valueHolder = new TextBuffer();
+		/// <summary>A scratch text.</summary>
+		protected internal TextBuffer JsonValueHolder { get { return valueHolder; } }
+		protected internal bool Resumable { get { return rcv; } set { rcv = value; } }
+		protected internal long UploadOffset { get { return rct; } set { rct = value; } }
+		protected internal bool IsTransferring { get { return N; } set { N = value; } }
+		protected internal bool Overwrite { get { return rcr; } set { rcr = value; } }
+		protected internal Stream2 UploadSource { get { return uploadStream; } set { uploadStream = value; } }
+		protected internal ObjectList QueryParams { get { return queryParams; } }
+		public void RequireValue(string value, string message) { JB(value, message); }
+		public void SplitString(string text, string separator, StringList result) { SplitList(text, separator, result); }
+		public void ReadResponseText(TextBuffer result) { eb(result); }
+		public void ParseResponse(TextBuffer text) { PV(text); }
+		public string GetResponseContentType() { return iu(); }
+		public void AddQueryParamLong(string name, long value) { AddQueryParam(name, value.ToString()); }
+		public void AddOptionalQueryParam(string name, string value) { AddQueryParamIfSet(name, value); }
+		public void DeliverResponse(ByteBuffer data, bool toLocal) { W(data, toLocal); }
+		public void WriteTempFile(string path, bool encrypt, ByteBuffer data, Stream2 stream) { AB(path, encrypt, data, stream); }
+		public void SetRequestMode(int mode) { Qy(mode); }
+		public void PrepareUploadData(long length) { eS(length); }
+		public bool LoadUploadData(string tempPath) { return eh(tempPath); }
+		public bool UsesLocalFile() { return mk(); }
+		public void UploadInChunks(long length, ByteBuffer data, string tempPath) { q(length, data, tempPath); }
+		public void EndUpload() { mH(); }
+		/// <summary>Ends a request: the upload source of the operation is kept, the content length forgotten.</summary>
+		public void CompleteRequest() { FinishRequest(); }
+		public void EndOperation() { mH(); ResetFlags(); }
+		public void BeginDownload(bool download, long size) { T(download, size); }
+		public void PrepareTransfer(bool download, long length, bool fragments) { H(download, length, fragments); }
+		/// <summary>A transfer starts afresh: no abort pending, no expected length.</summary>
+		public void ResetTransfer() { disconnect(); SetContentLength(-1); }
+		public void AddNameValue(ObjectList list, string name, string value, bool replace) { Aj(list, name, value, replace); }
+		public long GetUploadLength(ByteBuffer data) { return eI(data); }
+		public long GetFileLength(string path) { return el(path); }
+		public void HashData(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) { P(algorithm, path, data, body, base64, upper, result); }
+		public void SetRequestBody(byte[] body) { SetRequestData(body); }
 	}
 
 	/// <summary>A local file's length (System.IO's FileInfo; the name FileInfo is the library's own).</summary>

@@ -77,6 +77,12 @@ namespace CloudStorage {
 			}
 			return VX(setting);
 		}
+		/// <summary>The status, header and transfer callbacks of the client (some clients override these names).</summary>
+		protected internal override void OnStatus(TextBuffer status) { OnStatusMessage(status); }
+		protected internal virtual void OnStatusMessage(TextBuffer status) { base.OnStatus(status); }
+		protected internal override void OnTransfer(string name, int length, byte[] data, int offset, bool last) { OnDataFragment(name, length, data, offset, last); }
+		protected internal virtual void OnDataFragment(string name, int length, byte[] data, int offset, bool last) { base.OnTransfer(name, length, data, offset, last); }
+
 		/// <summary>Called with each block of a body as it is read (the JSON clients parse it as it comes).</summary>
 		protected internal virtual void PV(TextBuffer data) { FireLog(3, data.GetLength() + " chars read", "Info"); }
 

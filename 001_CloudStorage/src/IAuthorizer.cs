@@ -53,6 +53,7 @@ namespace CloudStorage {
 		private bool transferredRequest;
 		private Certificate2 serverCertificate;
 		private ICredentials credentials;
+		private string defaultContentType = "", methodOverride = "";
 		public string localHost { get; private set; } = "";
 
 		protected IAuthorizer(object owner) : base(owner) { }
@@ -73,6 +74,11 @@ namespace CloudStorage {
 			if (parent != null && parent != this) parent.FireLog(level, message, logType);
 		}
 
+		/// <summary>The Content-Type of a request body when the header text names none.</summary>
+		public void SetContentType(string value) { defaultContentType = value ?? ""; }
+		public string GetContentType() { return defaultContentType; }
+		/// <summary>Sent as X-HTTP-Method-Override ("" for none).</summary>
+		public void SetMethodOverride(string method) { methodOverride = method ?? ""; }
 		/// <summary>Credentials for Digest, NTLM or Negotiate sign-in (null: none).</summary>
 		public void SetCredentials(ICredentials value) { credentials = value; }
 		public void SetRequestHeaderText(string text) { requestHeaderText = text ?? ""; }
@@ -141,6 +147,8 @@ namespace CloudStorage {
 				SetHeader(req, line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim());
 				sent.Append(line).Append("\r\n");
 			}
+			if (methodOverride.Length > 0) req.Headers["X-HTTP-Method-Override"] = methodOverride;
+			if (defaultContentType.Length > 0 && string.IsNullOrEmpty(req.ContentType) && (method == "PUT" || method == "POST" || method == "PATCH")) req.ContentType = defaultContentType;
 			if (authorization.Length > 0) {
 				req.Headers["Authorization"] = authorization;
 				sent.Append("Authorization: ").Append(authorization).Append("\r\n");
