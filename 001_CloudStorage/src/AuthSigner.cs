@@ -4,7 +4,7 @@ using System.Text;
 
 namespace CloudStorage
 {
-	internal sealed class AuthSigner : StringUtil
+	internal sealed partial class AuthSigner : StringUtil
 	{
 		private long mDataRangeStart;
 

@@ -116,7 +116,8 @@ namespace CloudStorage {
 		/// <summary>Sends one fragment: a PUT of its bytes with their Content-Range.</summary>
 		protected internal virtual void UploadSessionChunk(ByteBuffer fragment, long total) { UploadPartWithRetry(fragment, total); }
 		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) { OnChunkReceived(fragment, total); }
-		protected internal virtual void OnChunkReceived(ByteBuffer fragment, long total) {
+		protected internal virtual void OnChunkReceived(ByteBuffer fragment, long total) { SendBufferedContent(fragment, total); }
+		protected internal virtual void SendBufferedContent(ByteBuffer fragment, long total) {
 			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
@@ -299,7 +300,7 @@ namespace CloudStorage {
 					TextBuffer text = new TextBuffer();
 					eb(text);
 					ThrowServerError(text);
-				}
+				} else OnEmptyError();
 				throw new ServiceException(ex, ex.getCode(), ex.Message);
 			} finally {
 				uploadStream = savedStream;
@@ -328,13 +329,16 @@ namespace CloudStorage {
 		protected internal virtual void ThrowServerError(TextBuffer response) { HandleServerError(response); }
 		protected internal virtual void HandleServerError(TextBuffer response) { ParseErrorResponse(response); }
 		protected internal virtual void ParseErrorResponse(TextBuffer response) { ThrowRemoteException(response); }
+		/// <summary>An error answer without a body (the XML clients read the error header).</summary>
+		protected internal virtual void OnEmptyError() { }
 		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
 		protected internal virtual void ResetFlags() { ResetRequestFlags(); }
 		protected internal virtual void ResetRequestFlags() { ResetRequestState(); }
 		protected internal virtual void ResetRequestState() { rcz.Clear(); EndWrite(); }
 
 		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
-		protected internal virtual void ThrowRemoteException(TextBuffer response) {
+		protected internal virtual void ThrowRemoteException(TextBuffer response) { ThrowXmlError(response); }
+		protected internal virtual void ThrowXmlError(TextBuffer response) {
 			throw new ServiceException(600, response.GetLength() > 0 ? response.GetText() : GetStatusLine());
 		}
 		/// <summary>Ends a request's upload: the content length is forgotten.</summary>

@@ -49,7 +49,8 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Forgets the lists of the last request.</summary>
-		public virtual void ResetRequest() {
+		public virtual void ResetRequest() { ResetRequestLists(); }
+		protected internal void ResetRequestLists() {
 			queryParams.Clear();
 			requestHeaders.Clear();
 			SetRequestHeaderText("");

@@ -63,6 +63,7 @@ namespace CloudStorage {
 		public void clear() { sb.Clear(); }
 		public void n() { sb.Clear(); }
 		/// <summary>Base64-decodes the text in place, one char a byte (a key stays binary).</summary>
+		public void a() { Base64Decode(); }
 		public void Base64Decode() { byte[] d = Convert.FromBase64String(sb.ToString().Trim()); Set(TextFormat.Raw(d, 0, d.Length)); }
 
 		// ---- append ----

@@ -1,0 +1,116 @@
+using System;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>Makes ResetRequest reachable under both access levels its clients override it with: the public
+	/// virtual of GlacierRequestBase hands over to StorageOperation's own.</summary>
+	internal abstract class StorageOperationBase : GlacierRequestBase {
+		protected StorageOperationBase(object owner, object settings) : base(owner, settings) { }
+		public sealed override void ResetRequest() { ResetStorage(); }
+		protected internal abstract void ResetStorage();
+	}
+
+	/// <summary>The XML request base of the Azure Blob client: an XML body writer (rdo), the response read into
+	/// a MarkupReader tree (f) and walked by path (b, H, K, D, e: "/a/b", "[i]" the i-th child), and the
+	/// Azure error header.</summary>
+	internal abstract class StorageOperation : StorageOperationBase {
+		protected internal new readonly XmlInput f;
+		protected internal readonly XmlBodyWriter rdo = new XmlBodyWriter();
+
+		protected StorageOperation(object owner, object settings) : base(owner, settings) { f = new XmlInput(new MarkupReader(null, this)); }
+
+		protected internal sealed override void ResetStorage() { ResetRequest(); }
+		protected internal new virtual void ResetRequest() { ResetRequestLists(); }
+
+		// ---- the response tree ----
+		/// <summary>Starts a new document.</summary>
+		public void r() { f.Reset(); }
+		protected internal override void PV(TextBuffer content) { r(); if (content.GetLength() > 0) { f.b(content.GetText()); f.S(); } }
+		/// <summary>Moves to path; throws when it is not there.</summary>
+		public void b(string path) { f.Reader.ValidateXPath(path); }
+		/// <summary>Moves to path when it is there.</summary>
+		public bool H(string path) { if (!f.Reader.HasXPathMatch(path)) return false; b(path); return true; }
+		public bool K(string path, string suffix) { return H(path + suffix); }
+		public bool K(string path, string name, TextBuffer result) { if (!H(path + "/" + name)) return false; result.SetText(S()); return true; }
+		public bool x(string path, TextBuffer result) { if (!H(path)) return false; result.SetText(S()); return true; }
+		/// <summary>Moves to the index-th child of path (1-based).</summary>
+		public void D(string path, int index) { b(path + "/[" + index + "]"); }
+		public void e(string path, int index, string suffix) { b(path + "/[" + index + "]" + suffix); }
+		public bool p(string path, int index, string suffix) { return H(path + "/[" + index + "]" + suffix); }
+		/// <summary>The current element's text.</summary>
+		public new string S() { return f.Reader.GetAccumulatedText(); }
+		public bool p() { return string.Equals(S().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
+		public new int C() { return (int)ByteArrayHelper.pK(S().Trim()); }
+		public long Z() { return ByteArrayHelper.pK(S().Trim()); }
+		/// <summary>The number of child elements of the current element.</summary>
+		public int M() { return f.Reader.GetNodeIndex(); }
+		/// <summary>The current element's path (with positions).</summary>
+		public new string I() { return f.Reader.GetCurrentAttributeValue(); }
+		/// <summary>The current element's name.</summary>
+		public string a() { return f.Reader.GetNodeValue(); }
+		/// <summary>The response is XML.</summary>
+		public bool n() { return iu().Contains("xml"); }
+
+		// ---- the request ----
+		/// <summary>Starts an XML request body.</summary>
+		public void b() { rdo.Start(); }
+		public new void v(string name, string value) { rdo.Element(name, value); }
+		public void Z(string header, long value) { q(header, value.ToString()); }
+		public long o(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
+		/// <summary>A new block id (unique within the upload).</summary>
+		public void er(TextBuffer blockId) { blockId.SetText(Guid.NewGuid().ToString("N")); }
+		/// <summary>The name of a method code.</summary>
+		public void J(int method, TextBuffer name) { string[] m = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" }; name.SetText(method > 0 && method < m.Length ? m[method] : "GET"); }
+		/// <summary>The reason phrase of the last status line.</summary>
+		public string eu(string statusCode) { string line = GetStatusLine(); int i = line.IndexOf(" " + statusCode + " "); return i < 0 ? line : line.Substring(i + statusCode.Length + 2); }
+		public int Jg(ObjectList list, string name) {
+			for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) return i;
+			return -1;
+		}
+		/// <summary>The headers of the last response.</summary>
+		public ObjectList ts() {
+			ObjectList list = new ObjectList();
+			foreach (string line in GetResponseHeaders().Split(new[] { "\r\n" }, StringSplitOptions.RemoveEmptyEntries)) {
+				int colon = line.IndexOf(':');
+				if (colon > 0) list.Add(new ResponseHeader(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim()));
+			}
+			return list;
+		}
+
+		/// <summary>An error answer without a body: the service's error header, when it sent one.</summary>
+		protected internal virtual void CheckServerError() {
+			string code = GetResponseHeader("x-ms-error-code");
+			if (code.Length > 0) throw new ServiceException(600, "Server Error [" + code + "]");
+		}
+		protected internal override void OnEmptyError() { CheckServerError(); }
+	}
+
+	/// <summary>The response text of StorageOperation, read into a MarkupReader tree.</summary>
+	internal sealed class XmlInput {
+		public readonly MarkupReader Reader;
+		public XmlInput(MarkupReader reader) { Reader = reader; Reset(); }
+		public void Reset() { Reader.ResetParser(); Reader.SetBuildTree(true); }
+		/// <summary>Adds text to the document.</summary>
+		public void b(string text) { Reader.AppendText(text); }
+		/// <summary>Ends the document (the tree is complete).</summary>
+		public void S() { Reader.FinishParse(false); }
+	}
+
+	/// <summary>Writes an XML request body: J opens an element, K closes it, o ends the document, C gives the text.</summary>
+	internal sealed class XmlBodyWriter {
+		private readonly StringBuilder text = new StringBuilder();
+		private readonly System.Collections.Generic.Stack<string> open = new System.Collections.Generic.Stack<string>();
+		public void Start() { text.Clear(); open.Clear(); text.Append("<?xml version=\"1.0\" encoding=\"utf-8\"?>"); }
+		public void J(string name, string ns) { text.Append('<').Append(name); if (!string.IsNullOrEmpty(ns)) text.Append(" xmlns=\"").Append(Escape(ns)).Append('"'); text.Append('>'); open.Push(name); }
+		public void K() { if (open.Count > 0) text.Append("</").Append(open.Pop()).Append('>'); }
+		public void o() { while (open.Count > 0) K(); }
+		public void Element(string name, string value) { text.Append('<').Append(name).Append('>').Append(Escape(value)).Append("</").Append(name).Append('>'); }
+		public string C() { return text.ToString(); }
+		private static string Escape(string s) { return (s ?? "").Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\"", "&quot;"); }
+	}
+
+	/// <summary>A response header (name b(), value n()).</summary>
+	internal sealed class ResponseHeader : NameValuePair {
+		public ResponseHeader(string name, string value) : base(name, value) { }
+	}
+}
