@@ -183,7 +183,11 @@ namespace CloudStorage {
 		public bool CanRead() {
 			try { using (File.OpenRead(path)) return true; } catch (Exception) { return false; }
 		}
-		/// <summary>Deletes the file.</summary>
-		public void p() { if (File.Exists(path)) File.Delete(path); }
+		/// <summary>Creates the file empty (and its folder) so that it can be opened.</summary>
+		public void p() {
+			string dir = Path.GetDirectoryName(Path.GetFullPath(path));
+			if (!string.IsNullOrEmpty(dir)) Directory.CreateDirectory(dir);
+			if (!File.Exists(path)) File.Create(path).Close();
+		}
 	}
 }

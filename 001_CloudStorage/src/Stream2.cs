@@ -27,7 +27,10 @@ namespace CloudStorage {
 			return total == 0 ? -1 : total;
 		}
 		public virtual int OB() { return inner.ReadByte(); }
-		public virtual long OL() { return inner.CanSeek ? inner.Length - inner.Position : 0L; }
+		/// <summary>The bytes left to read (0 when unknown).</summary>
+		public virtual int OL() { return inner.CanSeek ? (int)Math.Min(int.MaxValue, inner.Length - inner.Position) : 0; }
+		/// <summary>The .NET stream underneath (hash and copy functions take it).</summary>
+		public static implicit operator Stream(Stream2 stream) { return stream == null ? null : stream.H; }
 		public virtual void Aw(byte[] buffer, int offset, int count) { inner.Write(buffer, offset, count); }
 		public void OO(int b) { inner.WriteByte((byte)b); }
 		public void OO(char c) { OO((int)c); }

@@ -7,6 +7,10 @@ namespace CloudStorage {
 		protected internal readonly object ownerArg;
 		private Exception pendingError;
 		private string charset = "utf-8";
+		/// <summary>Serializes the start of the components' operations.</summary>
+		protected internal static readonly object pkn = new object();
+		/// <summary>The path separator a folder name ends with.</summary>
+		public static readonly string pkh = System.IO.Path.DirectorySeparatorChar.ToString();
 
 		/// <summary>Length of a string, 0 for null.</summary>
 		public int GetLength(string text) { return text == null ? 0 : text.Length; }
