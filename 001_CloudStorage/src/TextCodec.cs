@@ -3054,7 +3054,7 @@ namespace CloudStorage
                     {
                         end = line.Length;
                     }
-                    return (int)ByteArrayHelper.pK(ByteArrayHelper.jx(line, pos + key.Length, end));
+                    return (int)Convert.ToUInt32(ByteArrayHelper.jx(line, pos + key.Length, end), 16);
                 }
                 catch (System.Exception)
                 {
@@ -3157,7 +3157,7 @@ namespace CloudStorage
                             {
                                 if (text.IndexOf(" part=", StringComparison.Ordinal) != -1)
                                 {
-                                    VerifyCrc(text, "", partCrc);
+                                    VerifyCrc(text, " pcrc32=", partCrc);
                                 }
                                 partCrc = new CrcState();
                                 trailer = text;
@@ -3188,7 +3188,7 @@ namespace CloudStorage
                     }
                     break;
             }
-            VerifyCrc(trailer, "", totalCrc);
+            VerifyCrc(trailer, " crc32=", totalCrc);
         }
 
         public void FireProgress(int percent)
