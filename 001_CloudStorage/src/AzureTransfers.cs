@@ -42,7 +42,7 @@ namespace CloudStorage {
 				signer.SetCredentials(account, accountKey);
 				if (data.Length > 0 || method == "PUT" || method == "POST") signer.SetContentLength(data.Length);
 				signer.SignRequest(method, url.ToString(), queryParams, requestHeaders, signature);
-				SetAuthorization("SharedKey " + account + ":" + signature.GetText());
+				SetAuthorization(signature.GetText());
 			} else SetAuthorization(sas.Length > 0 ? "" : authorization);
 			PublishRequestHeaders();
 			SetRequestData(data);

@@ -190,6 +190,8 @@ namespace CloudStorage {
 		public virtual int GetAuthMechanism() { return authScheme; }
 		public void QQ(string user) { authUser = user ?? ""; }
 		public void Qd(string password) { authPassword = password ?? ""; }
+		/// <summary>The Authorization value of the next requests: sent as it is (a SharedKey signature, a B2 token,
+		/// "Bearer ..."), a bare token as Bearer under scheme 6.</summary>
 		public void Nj(string token) { authToken = token ?? ""; }
 
 		// ---- downloads ----
@@ -275,7 +277,7 @@ namespace CloudStorage {
 			string name = method > 0 && method < Methods.Length ? Methods[method] : "GET";
 			string auth = "";
 			if (authScheme == 0 && authUser.Length > 0) auth = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(authUser + ":" + authPassword));
-			else if (authScheme == 6 && authToken.Length > 0) auth = authToken.StartsWith("Bearer ") ? authToken : "Bearer " + authToken;
+			else if (authToken.Length > 0) auth = authScheme == 6 && authToken.IndexOf(' ') < 0 ? "Bearer " + authToken : authToken;
 			else if (accessToken.Length > 0) auth = accessToken.StartsWith("Bearer ") || accessToken.StartsWith("Basic ") ? accessToken : "Bearer " + accessToken;
 			else if (GetAuthorization().Length > 0) auth = GetAuthorization();
 			SetCredentials(authScheme == 4 || authScheme == 5 ? new NetworkCredential(authUser, authPassword) : null);

@@ -49,7 +49,11 @@ namespace CloudStorage {
 		public void SetCString(string text) { Set(text == null ? "" : text.Split('\0')[0]); }
 		public void I(string text) { Set(text); }
 		public void eG(TextBuffer other) { Set(other == null ? "" : other.M()); }
-		public void SetBytes(byte[] data) { Set(data == null ? "" : Encoding.UTF8.GetString(data)); }
+		/// <summary>Sets the text to UTF-8 bytes decoded, or, when they are not UTF-8 (a binary key), one char a byte.</summary>
+		public void SetBytes(byte[] data) {
+			if (data == null) { Set(""); return; }
+			try { Set(new UTF8Encoding(false, true).GetString(data)); } catch (DecoderFallbackException) { Set(TextFormat.Raw(data, 0, data.Length)); }
+		}
 		public void Assign(byte[] data, int count) { Set(data == null ? "" : Encoding.UTF8.GetString(data, 0, count)); }
 		/// <summary>Sets the text to the first count chars of text.</summary>
 		public void Assign(string text, int count) { jI(text, count); }
