@@ -331,8 +331,8 @@ namespace CloudStorage {
 		protected internal virtual void ThrowServerError(TextBuffer response) { HandleServerError(response); }
 		protected internal virtual void HandleServerError(TextBuffer response) { ParseErrorResponse(response); }
 		protected internal virtual void ParseErrorResponse(TextBuffer response) { ThrowRemoteException(response); }
-		/// <summary>An error answer without a body (the XML clients read the error header).</summary>
-		protected internal virtual void OnEmptyError() { }
+		/// <summary>An error answer without a body (the XML clients read the error header); the status stands.</summary>
+		protected internal virtual void OnEmptyError() { FireLog(2, "Error answer without a body: " + GetStatusLine(), "Info"); }
 		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
 		protected internal virtual void ResetFlags() { ResetRequestFlags(); }
 		protected internal virtual void ResetRequestFlags() { ResetRequestState(); }
