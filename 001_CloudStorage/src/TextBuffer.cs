@@ -36,7 +36,8 @@ namespace CloudStorage {
 		public long ToLong() { return D(); }
 		public int ToInt() { return (int)D(); }
 		public int e() { return (int)D(); }
-		public byte[] ToByteArray() { return Encoding.UTF8.GetBytes(sb.ToString()); }
+		/// <summary>The text's bytes: one byte a char (the form Base64Decode leaves), UTF-8 when a char is wider.</summary>
+		public byte[] ToByteArray() { string s = sb.ToString(); foreach (char c in s) if (c > 0xFF) return Encoding.UTF8.GetBytes(s); return TextFormat.RawBytes(s); }
 		/// <summary>The text trimmed, as sent.</summary>
 		public string Normalize() { return sb.ToString().Trim(); }
 
@@ -48,7 +49,11 @@ namespace CloudStorage {
 		public void SetCString(string text) { Set(text == null ? "" : text.Split('\0')[0]); }
 		public void I(string text) { Set(text); }
 		public void eG(TextBuffer other) { Set(other == null ? "" : other.M()); }
-		public void SetBytes(byte[] data) { Set(data == null ? "" : Encoding.UTF8.GetString(data)); }
+		/// <summary>Sets the text to UTF-8 bytes decoded, or, when they are not UTF-8 (a binary key), one char a byte.</summary>
+		public void SetBytes(byte[] data) {
+			if (data == null) { Set(""); return; }
+			try { Set(new UTF8Encoding(false, true).GetString(data)); } catch (DecoderFallbackException) { Set(TextFormat.Raw(data, 0, data.Length)); }
+		}
 		public void Assign(byte[] data, int count) { Set(data == null ? "" : Encoding.UTF8.GetString(data, 0, count)); }
 		/// <summary>Sets the text to the first count chars of text.</summary>
 		public void Assign(string text, int count) { jI(text, count); }
@@ -61,8 +66,9 @@ namespace CloudStorage {
 		public void Clear() { sb.Clear(); }
 		public void clear() { sb.Clear(); }
 		public void n() { sb.Clear(); }
-		/// <summary>Base64-decodes the text in place (the bytes taken as UTF-8).</summary>
-		public void Base64Decode() { Set(Encoding.UTF8.GetString(Convert.FromBase64String(sb.ToString().Trim()))); }
+		/// <summary>Base64-decodes the text in place, one char a byte (a key stays binary).</summary>
+		public void a() { Base64Decode(); }
+		public void Base64Decode() { byte[] d = Convert.FromBase64String(sb.ToString().Trim()); Set(TextFormat.Raw(d, 0, d.Length)); }
 
 		// ---- append ----
 		public void Append(string text) { sb.Append(text); }
@@ -80,6 +86,7 @@ namespace CloudStorage {
 		public void ed(char c) { sb.Append(c); }
 		public void AppendChar(char c) { sb.Append(c); }
 		public void AppendInt(int value) { sb.Append(value); }
+		public void Y(long value) { sb.Append(value); }
 		public void AppendLong(long value) { sb.Append(value); }
 		public void AppendNumber(long value) { sb.Append(value); }
 		public void W(long value) { sb.Append(value); }
@@ -91,7 +98,8 @@ namespace CloudStorage {
 		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void eK(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
-		public void K(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
+		/// <summary>Sets the text to the formatted string (callers build each path afresh with it).</summary>
+		public void K(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		public void M(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		/// <summary>Appends uri with each char percent-encoded where encode[c] is true (chars below 128), and suffix.</summary>
 		public void FormatUri(string uri, bool[] encode, string suffix) {
@@ -143,8 +151,8 @@ namespace CloudStorage {
 		public void Keep(int start, int end) { KeepRange(start, end); }
 		public void T(int start, int end) { KeepRange(start, end); }
 		public void SetRange(int start, int end) { KeepRange(start, end); }
-		/// <summary>Cuts the text to length chars.</summary>
-		public void SetPos(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
+		/// <summary>Moves the start to position start: the chars before it are dropped (AuthSigner strips scheme and host so).</summary>
+		public void SetPos(int start) { if (start > 0) C(start); }
 		public void Trim() { Set(sb.ToString().Trim()); }
 		public void TrimSpaces() { Set(sb.ToString().Trim(' ')); }
 		public void TrimChar(char c) { Set(sb.ToString().Trim(c)); }
@@ -158,9 +166,7 @@ namespace CloudStorage {
 		public void W() { Set(TextFormat.UrlDecode(sb.ToString())); }
 		public void Replace(string oldText, string newText) { if (!string.IsNullOrEmpty(oldText)) sb.Replace(oldText, newText ?? ""); }
 		public void replace(string oldText, string newText) { Replace(oldText, newText); }
-		/// <summary>Replaces a leading prefix with replacement.</summary>
-		public void S(string prefix, string replacement) {
-			if (!string.IsNullOrEmpty(prefix) && StartsWith(prefix)) { sb.Remove(0, prefix.Length); sb.Insert(0, replacement); }
-		}
+		/// <summary>Replaces every occurrence (callers turn "%2F" back into "/", "\\" into "/").</summary>
+		public void S(string oldText, string newText) { Replace(oldText, newText); }
 	}
 }
