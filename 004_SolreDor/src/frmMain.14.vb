@@ -140,6 +140,8 @@ Partial Public Class frmMain
             txtBackupFolder.Text = ""
             MiningProps.HasAnchorString = False
             MiningProps.AnchorString = ""
+            txtAnchorWord.Text = ""
+            chkShowAnchors.Checked = False
             txtOCRSettingsRegex.Text = ""
             chkSupressCSVColumns.Checked = False
             chkMineForBarcodes.Checked = False
@@ -241,7 +243,7 @@ Partial Public Class frmMain
             txtDocTypeFolderName.Text = MiningProps.FolderString
             txtDocTypeSourceFolder.Text = inProps.SourceFolder
             txtDocTypeDestFolder.Text = MiningProps.DestinationFolder
-            txtBackupFolder.Text = IRSession.BackupFolder
+            txtBackupFolder.Text = inProps.BackupFolder
             chkBackupDocType.Checked = inProps.MoveToBackup
             chkMineForBarcodes.Checked = inProps.BarcodeMining
             chkTextMining.Checked = inProps.TextMining
@@ -366,6 +368,22 @@ Partial Public Class frmMain
             End If
 
             combIndexProfile.Text = inProps.WorkflowName
+            ' A "CloudService:<name>" folder is a cloud connection (005's load): its box is checked and the
+            ' connection chosen. A profile without folders ends the load here.
+            cmbDestCloud.Visible = False
+            cmbSourceCloud.Visible = False
+            If inProps.DestinationFolder.StartsWith("CloudService:") Then
+                chkDestCloud.Checked = True
+                cmbDestCloud.Text = GetDataKey(inProps.DestinationFolder, 1, ":")
+            Else
+                chkDestCloud.Checked = False
+            End If
+            If inProps.SourceFolder.StartsWith("CloudService:") Then
+                chkSourceCloud.Checked = True
+                cmbSourceCloud.Text = GetDataKey(inProps.SourceFolder, 1, ":")
+            Else
+                chkSourceCloud.Checked = False
+            End If
 
         Catch ex As Exception
             Return

@@ -1,0 +1,248 @@
+Imports System.Windows.Forms
+Imports SolreDor
+Imports SolreDor.ModCCP
+Imports SolreDor.ModDB
+Imports SolreDor.ModuleStartUp
+
+''' <summary>
+''' The batch jobs of issue 14, from the main window: profile save, Start watching, the manual batch,
+''' profile import, profile reopen, the QA queue and the cloud source.
+''' </summary>
+Public Class BatchJobTests
+    ''' <summary>
+    ''' Runs body on the UI thread with a settings DB of its own (so only this test's profiles are
+    ''' watched) and audits to MariaDB; the program's INI and the profile INIs are removed after.
+    ''' </summary>
+    Private Shared Sub Isolated(profiles As String(), body As Action)
+        ' a fresh settings file where the main window's load looks for it (frmMain.4), the one in use kept aside
+        Dim conn As String = indexConnString, ini As String = DefaultiniFile, db As String = App_Path() & "EldaDorComposer.mdb"
+        If File.Exists(db) Then File.Move(db, db & ".kept")
+        indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & db & "; User Id=; Password="
+        WorkerJobTests.UseMariaDBAudit()
+        Directory.CreateDirectory(App_Path() & "settings")
+        Try
+            OnSta(body)
+        Finally
+            indexConnString = conn : DefaultiniFile = ini
+            File.Delete(db)
+            If File.Exists(db & ".kept") Then File.Move(db & ".kept", db)
+            For Each p As String In profiles
+                File.Delete(App_Path() & "settings\" & p & ".ini")
+            Next
+        End Try
+    End Sub
+
+    Private Shared Sub MakeProfile(name As String, props As MiningDef)
+        If props.Fields Is Nothing Then ReDim props.Fields(10)
+        Assert.True(DBCreateProfileSettings(name, "", props))
+    End Sub
+
+    Private Shared Function WatchScreen(f As frmMain) As frmWatchFolder
+        f.TabItemWatching.PerformClick()
+        Return f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
+    End Function
+
+    ''' <summary>The statuses of a profile's DocsProcessed rows, in order.</summary>
+    Private Shared Function Statuses(profile As String) As String
+        Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed ORDER BY ID", strPrivacyAuditConn, "mySQL")
+        Return String.Join(",", rows.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) r(0).ToString = profile).Select(Function(r) r(1).ToString))
+    End Function
+
+    Private Shared Function Released(folder As String) As String()
+        If Not Directory.Exists(folder) Then Return {}
+        Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray
+    End Function
+
+    <Fact>
+    Public Sub NewProfileWithUnsetTextsSavesEveryIniSection()
+        Dim name As String = "Save" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Isolated({name}, Sub()
+                             Using f As frmMain = OpenMainWindow()
+                                 DbJobTests.AnswerNext(Function(d) d.GetType Is GetType(Form) AndAlso d.Controls.OfType(Of TextBox).Any,
+                                                       Sub(d)
+                                                           d.Controls.OfType(Of TextBox).Single.Text = name
+                                                           d.AcceptButton.PerformClick()
+                                                       End Sub)
+                                 f.btnCreateNew.PerformClick()
+                                 f.txtDocTypeSourceFolder.Text = "/tmp/" & name & "/in"
+                                 f.txtDocTypeDestFolder.Text = "/tmp/" & name & "/out"
+                                 f.btnSaveDocType.PerformClick()
+                             End Using
+                             Assert.DoesNotContain(Shown, Function(m) m.Contains("Savesettings"))
+                             Dim ini As String = File.ReadAllText(DefaultiniFile)
+                             Assert.Contains("[Mining]", ini)
+                             Assert.Contains("[Indexing]", ini)
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StartWatchingReleasesTheProfilesFilesAndASecondPressStops()
+        Dim name As String = "Watch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "code.png"), "BAT12345", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "plain.png"), "", "Plain page")
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 Assert.Equal("Single", watch.cboMaxProcesses.SelectedItem)
+                                 watch.btnStart.PerformClick()
+                                 ' the first round comes 6 s after the press
+                                 Assert.True(WaitFor(Function() Statuses(name) = "Completed,Completed"), Statuses(name))
+                                 Assert.Equal({"code.pdf", "plain.pdf"}, Released(outFolder))
+                                 watch.btnStart.PerformClick()
+                                 Assert.Equal("stopped", watch.btnStart.Tag)
+                                 Assert.False(watch.TimerWatch.Enabled)
+                             End Using
+                         End Sub)
+    End Sub
+
+    ''' <summary>The manual batch runs the files of its folder under the profile of slot 0, which Start loads.</summary>
+    <Fact>
+    Public Sub ManualBatchWithDualThreadsProcessesEveryFile()
+        Dim name As String = "Batch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Directory.CreateDirectory(Path.Combine(root, "out")).FullName
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "one.png"), "", "One")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "two.png"), "", "Two")
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = Path.Combine(root, "watched"), .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 watch.btnStart.PerformClick()
+                                 ' more than one thread is the Enterprise edition's: the test begins behind the licence check
+                                 IRSession.EntEdition = True
+                                 watch.cboMaxProcesses.SelectedItem = "Dual"
+                                 watch.txtSourceFolder.Text = inFolder
+                                 watch.txtDestFolder.Text = outFolder
+                                 watch.btnStartThreads.PerformClick()
+                                 Assert.Equal(2, watch.lstThreads.Items.Count)
+                                 Assert.True(WaitFor(Function() Released(outFolder).Length = 2), String.Join(",", Released(outFolder)))
+                                 Assert.Equal({"one.pdf", "two.pdf"}, Released(outFolder))
+                             End Using
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub IniWithTwoProfileSectionsImportsAsTwoProfilesWithTheirOwnFolders()
+        Dim a As String = "ImpA" & Guid.NewGuid.ToString("N").Substring(0, 8), b As String = "ImpB" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim root As String = WorkerJobTests.NewFolder(), ini As String = Path.Combine(root, "profiles.ini")
+        File.WriteAllLines(ini, {"[General]", "SleepWait=200", "[" & a & "]", "SourceFolder=" & root & "/a/in", "DestFolder=" & root & "/a/out", "FileRenameString=%bar1",
+                                 "[" & b & "]", "SourceFolder=" & root & "/b/in", "DestFolder=" & root & "/b/out", "FileRenameString=%filename"})
+        Isolated({a, b, "General"}, Sub()
+                                        Using f As frmMain = OpenMainWindow()
+                                            ' the user picks the file in the open dialog
+                                            Dim part = Function(n As String) GetType(FileDialog).GetField(n, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f.OpenFileDialog1)
+                                            DbJobTests.AnswerNext(Function(d) d Is part("form") AndAlso d.Visible,
+                                                                  Sub(d)
+                                                                      CType(part("fileNameComboBox"), ComboBox).Text = ini
+                                                                      CType(part("openSaveButton"), Button).PerformClick()
+                                                                  End Sub)
+                                            f.btnLoadDTC.PerformClick()
+                                        End Using
+                                        Assert.DoesNotContain(Shown, Function(m) m.Contains("Object reference"))
+                                        Dim pa As New MiningDef, pb As New MiningDef
+                                        Assert.True(LoadProfileDBSettings(a, pa))
+                                        Assert.True(LoadProfileDBSettings(b, pb))
+                                        Assert.Equal({root & "/a/in", root & "/a/out", "%bar1"}, {pa.SourceFolder, pa.DestinationFolder, pa.FileRenameString})
+                                        Assert.True(pa.BarcodeMining)
+                                        Assert.Equal({root & "/b/in", root & "/b/out", "%filename"}, {pb.SourceFolder, pb.DestinationFolder, pb.FileRenameString})
+                                    End Sub)
+    End Sub
+
+    ''' <summary>Clicks a profile of the doc-type tree, as the user opens it for editing.</summary>
+    Private Shared Sub OpenProfile(f As frmMain, name As String)
+        f.btnRefreshProfiles.PerformClick()
+        f.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Single(Function(n) n.Text = name).PerformClick()
+    End Sub
+
+    <Fact>
+    Public Sub SavedProfileReopensWithItsBackupFolder()
+        Dim name As String = "Backup" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = root & "/in", .DestinationFolder = root & "/out", .BackupFolder = root & "/backup",
+                                         .MoveToBackup = True, .FileRenameString = "", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 Assert.Equal(root & "/backup", f.txtBackupFolder.Text)
+                                 f.btnSaveDocType.PerformClick()
+                             End Using
+                             Assert.DoesNotContain(Shown, Function(m) m.Contains("Backup Folder"))
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ProfileWithACloudSourceIsSavedAndReopenedWithIt()
+        Dim name As String = "Cloud" & Guid.NewGuid.ToString("N").Substring(0, 8), cloud As String = "S3" & name
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = "/tmp/" & name & "/in", .DestinationFolder = "/tmp/" & name & "/out", .FileRenameString = "", .FolderString = "", .WorkflowName = ""})
+                             Using f As frmMain = OpenMainWindow()
+                                 ' a source connection is added from the folders tab
+                                 DbJobTests.AnswerNext(Function(d) TypeOf d Is frmCloudStorage,
+                                                       Sub(d)
+                                                           Dim c As frmCloudStorage = CType(d, frmCloudStorage)
+                                                           c.txtCloudStorageName.Text = cloud
+                                                           c.cmbCloudType.SelectedIndex = 0
+                                                           c.cmbCloudIOType.SelectedIndex = 0
+                                                           c.btnSave.PerformClick()
+                                                       End Sub)
+                                 f.RibbonTabSettings.PerformClick()
+                                 f.TabControlSettings.SelectedTab = f.TabSettingsFolders
+                                 f.btnCloudAdd2.PerformClick()
+                                 OpenProfile(f, name)
+                                 f.chkSourceCloud.Checked = True
+                                 f.cmbSourceCloud.SelectedItem = cloud
+                                 Assert.Equal("CloudService:" & cloud, f.txtDocTypeSourceFolder.Text)
+                                 f.btnSaveDocType.PerformClick()
+                                 f.chkSourceCloud.Checked = False
+                                 OpenProfile(f, name)
+                                 Assert.True(f.chkSourceCloud.Checked)
+                                 Assert.Equal(cloud, f.cmbSourceCloud.Text)
+                                 Assert.Equal("CloudService:" & cloud, f.txtDocTypeSourceFolder.Text)
+                             End Using
+                         End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A text-mining profile whose zone finds nothing sends each document to QA: with a QA folder set
+    ''' in the window and "send to QA" on, the copy lands there and the main window's QA queue lists it;
+    ''' one is released and one rejected from the queue.
+    ''' </summary>
+    <Fact>
+    Public Sub DocumentsSentToQAShowInTheQueueAndAreReleasedOrRejected()
+        Dim name As String = "QA" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out"), qa As String = Path.Combine(root, "qa")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "first.png"), "", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "second.png"), "", "")
+        Isolated({name}, Sub()
+                             SaveINISetting(DefaultiniFile, "General", "RejectToQA", "True")
+                             SaveINISetting(DefaultiniFile, "OCR", "OCRMode", "Tesseract")
+                             Dim props As New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "",
+                                                              .WorkflowName = "", .TextMining = True, .QAConfidence = 60}
+                             ReDim props.Fields(10)
+                             props.Fields(1).Name = "Word"
+                             props.Fields(1).zoneLocation = "OCR:80:395:230:80"
+                             MakeProfile(name, props)
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 f.txtQAFolder.Text = qa
+                                 f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
+                                 Dim queue = Function() tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.EndsWith("(" & name & ")")).ToList
+                                 Assert.True(WaitFor(Function() queue().Count = 2), Statuses(name))
+                                 watch.btnStart.PerformClick()
+                                 Assert.Equal({"first.png", "second.png"}, Released(qa))
+                                 tree.SelectedNode = queue().First(Function(n) n.Text.StartsWith("first"))
+                                 f.btnRelease2.PerformClick()
+                                 tree.SelectedNode = queue().Single
+                                 AnswerYes.Add("reject")
+                                 f.btnReject2.PerformClick()
+                                 Assert.Empty(queue())
+                             End Using
+                             Assert.Equal("Completed,Rejected", Statuses(name))
+                             Assert.Equal({"first.png"}, Released(outFolder))
+                         End Sub)
+    End Sub
+End Class
