@@ -11,7 +11,7 @@ namespace CloudStorage {
     }
 
     public void w(object value) { syncRoot = value; }
-    public object E() { return syncRoot; }
+    public new object E() { return syncRoot; }
     public string AR() { return GetLocalHost(); }
     public void E(string value) { SetLocalHost(value); }
     public bool eP() { return IsIdle(); }

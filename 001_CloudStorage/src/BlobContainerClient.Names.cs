@@ -58,7 +58,7 @@ namespace CloudStorage {
     // Methods under their second names.
     private void fk() { EnsureContainerSet(); }
     private void PrepareRequest() { EnsureContainerSet(); }
-    private void U(string containerName, string blob, TextBuffer2 uri) { BuildBlobUri(containerName, blob, uri); }
+    private new void U(string containerName, string blob, TextBuffer2 uri) { BuildBlobUri(containerName, blob, uri); }
     private void BuildResourceUrl(string containerName, string blob, TextBuffer2 uri) { BuildBlobUri(containerName, blob, uri); }
     private void M(int listType, bool forQuery, TextBuffer2 output) { WriteBlockListType(listType, forQuery, output); }
     private void M(int action, TextBuffer2 output) { WriteLeaseAction(action, output); }

@@ -50,8 +50,8 @@ namespace CloudStorage {
     private void L(ByteBuffer2 data, string file, TextBuffer2 hash) { ComputeMd5(data, file, hash); }
     /// <summary>SearchPageSize.</summary>
     private int g() { return GetChunkSize(); }
-    private void U(int value) { SetChunkSize(value); }
-    private void U(bool decrypt, long contentLength, bool startProgress) { BeginTransferCore(decrypt, contentLength, startProgress); }
+    private new void U(int value) { SetChunkSize(value); }
+    private new void U(bool decrypt, long contentLength, bool startProgress) { BeginTransferCore(decrypt, contentLength, startProgress); }
     private Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
     private void ce(TextBuffer2 body) { ReadBodyText(body); }
     private Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }

@@ -11,7 +11,7 @@ namespace CloudStorage {
     }
 
     public void w(object value) { syncRoot = value; }
-    public object E() { return syncRoot; }
+    public new object E() { return syncRoot; }
     public string AR() { return GetLocalHost(); }
     public void E(string value) { SetLocalHost(value); }
     public bool eP() { return IsIdle(); }
@@ -35,7 +35,7 @@ namespace CloudStorage {
     public void I(byte[] value) { SetUploadBuffer(value); }
     /// <summary>Items, Links, Permissions, QueryParams.</summary>
     public new ObjectList2 W() { return GetShareItems(); }
-    public ObjectList2 U() { return GetEntityList(); }
+    public new ObjectList2 U() { return GetEntityList(); }
     public new ObjectList2 I() { return GetLinkList(); }
     public new ObjectList2 K() { return GetItemList(); }
     /// <summary>OAuth, Proxy.</summary>

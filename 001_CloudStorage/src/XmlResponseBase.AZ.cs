@@ -26,9 +26,6 @@ namespace CloudStorage {
 			}
 		}
 
-		/// <summary>The request's headers (the list that AddRequestHeader fills and the signer reads).</summary>
-		protected internal ObjectList2 ico { get { return RequestHeaders; } }
-
 		/// <summary>Drops the parsed answer.</summary>
 		protected internal void r() {
 			responseXml = null;
