@@ -15,6 +15,9 @@ namespace CloudStorage {
     public string AR() { return GetLocalHost(); }
     public void E(string value) { SetLocalHost(value); }
     public bool eP() { return IsIdle(); }
+    /// <summary>Firewall: the connection's firewall settings (ChatSession's).</summary>
+    public FirewallData tJ() { return bgs; }
+    public void oW(FirewallData value) { bgs = value; }
 
     /// <summary>AccountSubdomain.</summary>
     public string q() { return GetAccountSubdomain(); }
