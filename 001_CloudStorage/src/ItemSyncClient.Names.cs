@@ -99,8 +99,10 @@ namespace CloudStorage {
     private Task WritePropertyAsync(string name, string value) { return WriteStringPropertyAsync(name, value); }
     private void K(string algorithm, string file, ByteBuffer2 data, ByteBuffer2 fallback, bool closeStream, bool hex, TextBuffer2 output) { ComputeFileHash(algorithm, file, data, fallback, closeStream, hex, output); }
     private void SetTransferSize(long length) { BeginProgress(length); }
-    /// <summary>A custom request's answer (SendRequest) is kept for its caller; the others are dropped once read.</summary>
-    private bool keepResponse { get { return customMethod.W() > 0; } }
+    /// <summary>A download's and a custom request's answer (SendRequest) are kept for their caller; the others are
+    /// dropped once read.</summary>
+    private bool keepResponse { get { return downloading || customMethod.W() > 0; } }
+    private bool downloading;
     private void ResetResponse() { FlushBuffer(); }
     private void FinishRequest() { LogTransfer(); }
 
@@ -167,10 +169,12 @@ namespace CloudStorage {
       itemId.S(id);
       bodyBuffer.l();
       BeginTransfer(true);
+      downloading = true;
       try {
         await ExecuteCommandAsync(9);
         await StartUploadAsync(bodyBuffer, true);
       } finally {
+        downloading = false;
         FinishTransfer();
       }
     }
