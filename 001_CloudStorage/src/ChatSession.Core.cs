@@ -171,7 +171,6 @@ namespace CloudStorage {
 				return;
 			}
 			bytesReceived += data.Length;
-			receiveBuffer.Add(data);
 			AsyncHelper.J(SendBytesAsync(data, connection.GetLineMode()));
 		}
 

@@ -545,7 +545,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task ReadUuencodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.ReadUuencoded());
+			await this.ReadUuencodedMachineAsync();
 		}
 
 		private static bool IsQuotedPrintableSafe(int ch) {
@@ -593,7 +593,7 @@ namespace CloudStorage {
 			CurrentBuffer = next;
 		}
 		private async Task FlushQuotedPrintableLineAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.FlushQuotedPrintableLine());
+			await this.FlushLineMachineAsync();
 		}
 
 		internal void EncodeQuotedPrintable() {
@@ -637,7 +637,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task EncodeQuotedPrintableAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodeQuotedPrintable());
+			await this.EncodeQuotedPrintableMachineAsync();
 		}
 
 		internal void DecodeQuotedPrintable() {
@@ -645,7 +645,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodeQuotedPrintableAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeQuotedPrintable());
+			await this.DecodeQuotedPrintableMachineAsync(false);
 		}
 
 		internal void DecodeQuotedPrintableCore(bool lenient) {
@@ -729,7 +729,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodeQuotedPrintableCoreAsync(bool lenient) {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeQuotedPrintableCore(lenient));
+			await this.DecodeQuotedPrintableMachineAsync(lenient);
 		}
 
 		internal void WriteHash(string algorithm) {
@@ -750,7 +750,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteHashAsync(string algorithm) {
-			await System.Threading.Tasks.Task.Run(() => this.WriteHash(algorithm));
+			await this.WriteHashMachineAsync(algorithm);
 		}
 
 		public void SetUppercase(bool value) {
@@ -774,7 +774,7 @@ namespace CloudStorage {
 		}
 
 		private async Task WriteHexEncodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteHexEncoded());
+			await this.WriteHexMachineAsync();
 		}
 
 		public static byte[] HexEncode(byte[] data, bool uppercase) {
@@ -862,7 +862,7 @@ namespace CloudStorage {
 		}
 
 		public async static Task DecodeHexStreamAsync(IAuthMethod input, IAuthMethod output, CodecOptions owner) {
-			await System.Threading.Tasks.Task.Run(() => DecodeHexStream(input, output, owner));
+			await DecodeHexMachineAsync(input, output, owner);
 		}
 	}
 }
