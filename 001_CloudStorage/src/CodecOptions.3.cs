@@ -242,7 +242,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task EncodeBase32Async() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodeBase32());
+			await this.Base32EncodeAsync();
 		}
 
 		internal void DecodeBase32() {
@@ -304,7 +304,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task DecodeBase32Async() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeBase32());
+			await this.Base32DecodeAsync();
 		}
 
 		public string GetPassthroughChars() {
@@ -360,7 +360,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task EncodePercentAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodePercent());
+			await this.UrlEncodeAsync();
 		}
 
 		internal void DecodePercent() {
@@ -395,7 +395,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodePercentAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodePercent());
+			await this.UrlDecodeAsync();
 		}
 
 		internal void WriteIso2022JpText() {
@@ -414,7 +414,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteIso2022JpTextAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteIso2022JpText());
+			await this.ToIso2022JpAsync();
 		}
 
 		internal void WriteIso2022JpBytes() {
@@ -432,7 +432,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteIso2022JpBytesAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteIso2022JpBytes());
+			await this.FromIso2022JpAsync();
 		}
 
 		internal void WriteUuencoded() {
@@ -477,7 +477,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteUuencodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteUuencoded());
+			await this.UuEncodeAsync();
 		}
 
 		/// <summary>

@@ -94,7 +94,7 @@ namespace CloudStorage {
         /// </summary>
         /// <returns>Task.</returns>
         private async System.Threading.Tasks.Task DecodeHtmlEntitiesAsync() {
-            await System.Threading.Tasks.Task.Run(() => this.DecodeHtmlEntities());
+            await this.DecodeEntities();
         }
 
         /// <summary>
