@@ -360,7 +360,7 @@ namespace CloudStorage {
 		/// <summary>The firewall's authorization scheme: Digest once a digest challenge was read, else Basic.</summary>
 		private string GetAuthScheme() { return digestAuth.HasChallenge ? "Digest" : "Basic"; }
 
-		private string GetAuthInfo() { return "Answering the firewall's " + GetAuthScheme() + " challenge as " + bgs.GetUser() + "."; }
+		private string GetAuthInfo() { return "Authenticating with " + GetAuthScheme() + (bgs == null || bgs.GetUser().Length == 0 ? "." : " as " + bgs.GetUser() + "."); }
 
 		/// <summary>The Proxy-Authorization value (without the scheme) for a CONNECT to the target.</summary>
 		private string BuildAuthorization(string scheme, string user, string password, string target, string body) {
@@ -495,5 +495,30 @@ namespace CloudStorage {
 		protected internal void ReportException(Exception error) {
 			FireLog(1, "Exception: " + error, "Error");
 		}
+	}
+}
+
+namespace CloudStorage {
+	// The short names under which the HTTP stack (HttpRequestSender, TransferBase) reads the session.
+	internal partial class ChatSession {
+		private string servicePrincipalName = "";
+		private string alpnProtocols = "";
+
+		/// <summary>The last reply line from the remote end (the status line of a response).</summary>
+		internal string h { get { return lastReply; } set { lastReply = value ?? ""; } }
+		/// <summary>The streams handed to a transfer are closed when it ends.</summary>
+		internal bool eo() { return autoCloseStreams; }
+		/// <summary>The connection uses TLS (SSLStartMode is not "none").</summary>
+		internal bool en() { return sslStartMode != 3; }
+		/// <summary>The protocols that the TLS handshake agreed on (ALPN), comma-separated.</summary>
+		internal string b() { return alpnProtocols; }
+		internal void SetAlpnProtocols(string value) { alpnProtocols = value ?? ""; }
+		/// <summary>The service principal name for Negotiate authentication ("" when none is set).</summary>
+		internal string eG() { return servicePrincipalName; }
+		internal void SetServicePrincipalName(string value) { servicePrincipalName = value ?? ""; }
+		/// <summary>What the session authenticates with, for the log.</summary>
+		internal new string S() { return GetAuthInfo(); }
+		/// <summary>Sends what waits and reports the session ready (a kept-alive connection between requests).</summary>
+		internal Task eh() { return WaitReadyAsync(); }
 	}
 }
