@@ -1,4 +1,5 @@
 using System.IO;
+using System.Threading.Tasks;
 using System.Text;
 using Xunit;
 
@@ -19,7 +20,7 @@ namespace CloudStorage.Tests {
     [InlineData(0, false)] [InlineData(1, false)] [InlineData(2, false)] [InlineData(3, false)] [InlineData(4, true)]
     [InlineData(5, false)] [InlineData(8, false)] [InlineData(9, false)] [InlineData(11, false)] [InlineData(12, true)]
     [InlineData(13, false)] [InlineData(14, false)] [InlineData(16, false)]
-    public void EncodeThenDecodeGivesTheInputBack(int format, bool ascii) {
+    public async Task EncodeThenDecodeGivesTheInputBack(int format, bool ascii) {
       string text = Text(ascii);
       foreach (bool async in new[] { false, true }) {
         var codec = new CodecOptions(null, null);
@@ -27,11 +28,11 @@ namespace CloudStorage.Tests {
         string file = Path.GetFullPath("codec" + format + async + ".txt");
         if (format == 0) { File.Delete(file); codec.gwn = file; }
         codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
-        if (async) codec.RunModeAsync(2).GetAwaiter().GetResult(); else codec.RunMode(2);
+        if (async) await codec.RunModeAsync(2); else codec.RunMode(2);
         byte[] encoded = codec.GetInputBytes();
         if (format != 4 && format != 11) Assert.NotEqual(text, Encoding.UTF8.GetString(encoded));
         codec.SetInputBytes(encoded);
-        if (async) codec.RunModeAsync(1).GetAwaiter().GetResult(); else codec.RunMode(1);
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
         Assert.Equal(text, Encoding.UTF8.GetString(format == 0 ? File.ReadAllBytes(file) : codec.GetOutputBytes()));
         if (format == 0) File.Delete(file);
       }
