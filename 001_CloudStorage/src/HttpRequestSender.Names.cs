@@ -491,6 +491,9 @@ namespace CloudStorage {
 		/// <summary>A response event of the HTTP/2 session: 0 a header (name, value), 1 the status, 2 body bytes, 3 the end.</summary>
 		protected internal Task SendCommandAsync(int phase, object input) { return ProcessResponseEvent(phase, input); }
 
+		/// <summary>The receive mode: lines (with CRLF), or at most count bytes.</summary>
+		private Task v(bool lineMode, long count) { return SendAsync(lineMode, count); }
+
 		/// <summary>The upload stream (in place of AttachedFile).</summary>
 		protected internal async Task l(IAuthMethod source) { ggq = source; }
 		protected internal Task K(IAuthMethod source) { return l(source); }
