@@ -25,6 +25,13 @@ namespace CloudStorage {
 		/// <summary>The most body bytes sent in one frame (ChunkSize).</summary>
 		public int C() { return DefaultFrameSize(); }
 		public void x(int size) { DefaultFrameSize(size); }
+		/// <summary>The HPACK tables: the encoder's (requests) and the decoder's (responses).</summary>
+		public HeaderTable g() { return SendBuffer(); }
+		public HeaderTable v() { return ReceiveBuffer(); }
+		/// <summary>The header table size (SETTINGS_HEADER_TABLE_SIZE).</summary>
+		public int S() { return MaxFrameSize(); }
+		public void U(int size) { MaxFrameSize(size); }
+		public void T(string message, string type) { Trace(message, type); }
 		/// <summary>HTTP2HeadersWithoutIndexing.</summary>
 		public string T() { return RemoteHost(); }
 		public void g(string value) { RemoteHost(value); }
