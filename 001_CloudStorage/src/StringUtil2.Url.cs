@@ -69,6 +69,9 @@ namespace CloudStorage {
 			query[0] = queryPart;
 		}
 
+		/// <summary>Text in an encoding.</summary>
+		public static byte[] GetBytes(string text, Encoding encoding) { return (encoding ?? Encoding.UTF8).GetBytes(text ?? ""); }
+
 		private static string StripQuery(string path) {
 			int question = path.IndexOf('?');
 			return question < 0 ? path : path.Substring(0, question);
