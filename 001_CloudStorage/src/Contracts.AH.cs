@@ -29,8 +29,11 @@ namespace CloudStorage {
 		protected internal IAuthMethod ResponseTarget;
 		/// <summary>AttachedFile: the local file sent as the request body.</summary>
 		public void U(string value) { k = value ?? ""; }
-		/// <summary>Sends text on the connection.</summary>
-		public Task p(string text, int mode) { throw new NotImplementedException(); } // body: part AH (issue 17), with part AB's send
+		/// <summary>Sends text on the connection, in the component's charset; mode 1 protocol text, 2 body data.</summary>
+		public Task p(string text, int mode) {
+			byte[] data = awn.o(text ?? "");
+			return J(data, 0, data.Length, mode);
+		}
 
 		/// <summary>The component's Reset action: back to the defaults.</summary>
 		public virtual Task ExecuteBaseAsync() {
