@@ -6,9 +6,10 @@ namespace CloudStorage {
 	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call (part AH's list for part AB):
 	/// each one reaches a member ChatSession holds. Out of the build with HttpRequestSender; part AB may declare the
 	/// same names in its own files, and then this file goes.
-	/// Still wanted from the session for HTTP: the received data handed to the subclass (HttpRequestSender's
-	/// ProcessReceivedData(data, endOfLine)) when its owner is not the listener, and a byte-count receive mode
-	/// (deliver at most n bytes, keep the rest for the next mode), which the body and chunk reads switch to.
+	/// Still wanted from the session for HTTP: the events going to the session itself when it listens (FormUploader
+	/// implements IListener and hands them on to its owner: `bje = this as IListener ?? owner as IListener`), and a
+	/// byte-count receive mode (deliver at most n bytes, keep the rest for the next mode), which the body and chunk
+	/// reads switch to.
 	/// </summary>
 	internal partial class ChatSession {
 		/// <summary>The remote host and port of the next connect.</summary>

@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 // parts call, taken from the callers in 001. Bodies that still throw are filled by part AH.
 namespace CloudStorage {
 	/// <summary>The HTTP component's base over the TCP client: form/upload state and the transfer events.</summary>
-	internal abstract class FormUploader : ChatSession {
+	internal abstract class FormUploader : ChatSession, ChatSession.IListener {
 		/// <summary>The Range header value of the next request.</summary>
 		protected internal TextBuffer2 RangeHeader = new TextBuffer2();
 		/// <summary>LocalFile: the file that the response body is written to.</summary>
@@ -70,6 +70,20 @@ namespace CloudStorage {
 		public virtual void NotifySetCookie(string name, string value, string expires, string domain, string path, bool secure) {
 			FireLog(2, "Set-Cookie: " + name + "=" + value + "; expires=" + expires + "; domain=" + domain + "; path=" + path + (secure ? "; secure" : ""), "Info");
 		}
+		// The session's events reach the component itself first (HttpRequestSender reads its response from them);
+		// what it does not take goes on to the owner when the owner listens.
+		void ChatSession.IListener.n(int code, string description) { ListenerOf(owner)?.n(code, description); }
+		void ChatSession.IListener.C(int code, string description) { ListenerOf(owner)?.C(code, description); }
+		void ChatSession.IListener.u() { ListenerOf(owner)?.u(); }
+		void ChatSession.IListener.q(byte[] data, bool endOfLine) { AsyncHelper.J(OnDataInAsync(data, endOfLine)); }
+		void ChatSession.IListener.Log(int level, string message, string logType) { FireLog(level, message, logType); }
+		private ChatSession.IListener ListenerOf(object target) { return target == (object)this ? null : target as ChatSession.IListener; }
+		/// <summary>Data in (a line without its terminator in line mode).</summary>
+		protected internal virtual Task OnDataInAsync(byte[] data, bool endOfLine) {
+			ListenerOf(owner)?.q(data, endOfLine);
+			return Task.FromResult(0);
+		}
+
 		/// <summary>A new request starts: an error kept from the last one is dropped.</summary>
 		internal virtual void ResetCounters() { D(null); }
 		/// <summary>Clears the request's files, range and response target.</summary>

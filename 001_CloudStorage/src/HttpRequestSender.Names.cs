@@ -491,6 +491,9 @@ namespace CloudStorage {
 		/// <summary>A response event of the HTTP/2 session: 0 a header (name, value), 1 the status, 2 body bytes, 3 the end.</summary>
 		protected internal Task SendCommandAsync(int phase, object input) { return ProcessResponseEvent(phase, input); }
 
+		/// <summary>The session's data: the response being read.</summary>
+		protected internal override Task OnDataInAsync(byte[] data, bool endOfLine) { return ProcessReceivedData(data, endOfLine); }
+
 		/// <summary>The receive mode: lines (with CRLF), or at most count bytes.</summary>
 		private Task v(bool lineMode, long count) { return SendAsync(lineMode, count); }
 
