@@ -242,7 +242,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task EncodeBase32Async() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodeBase32());
+			await this.Base32EncodeAsync();
 		}
 
 		internal void DecodeBase32() {
@@ -304,7 +304,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task DecodeBase32Async() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeBase32());
+			await this.Base32DecodeAsync();
 		}
 
 		public string GetPassthroughChars() {
@@ -360,7 +360,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task EncodePercentAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodePercent());
+			await this.UrlEncodeAsync();
 		}
 
 		internal void DecodePercent() {
@@ -395,7 +395,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodePercentAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodePercent());
+			await this.UrlDecodeAsync();
 		}
 
 		internal void WriteIso2022JpText() {
@@ -414,7 +414,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteIso2022JpTextAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteIso2022JpText());
+			await this.ToIso2022JpAsync();
 		}
 
 		internal void WriteIso2022JpBytes() {
@@ -432,7 +432,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteIso2022JpBytesAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteIso2022JpBytes());
+			await this.FromIso2022JpAsync();
 		}
 
 		internal void WriteUuencoded() {
@@ -477,7 +477,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteUuencodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteUuencoded());
+			await this.UuEncodeAsync();
 		}
 
 		/// <summary>
@@ -545,7 +545,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task ReadUuencodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.ReadUuencoded());
+			await this.ReadUuencodedMachineAsync();
 		}
 
 		private static bool IsQuotedPrintableSafe(int ch) {
@@ -593,7 +593,7 @@ namespace CloudStorage {
 			CurrentBuffer = next;
 		}
 		private async Task FlushQuotedPrintableLineAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.FlushQuotedPrintableLine());
+			await this.FlushLineMachineAsync();
 		}
 
 		internal void EncodeQuotedPrintable() {
@@ -637,7 +637,7 @@ namespace CloudStorage {
 			}
 		}
 		internal async Task EncodeQuotedPrintableAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.EncodeQuotedPrintable());
+			await this.EncodeQuotedPrintableMachineAsync();
 		}
 
 		internal void DecodeQuotedPrintable() {
@@ -645,7 +645,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodeQuotedPrintableAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeQuotedPrintable());
+			await this.DecodeQuotedPrintableMachineAsync(false);
 		}
 
 		internal void DecodeQuotedPrintableCore(bool lenient) {
@@ -729,7 +729,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task DecodeQuotedPrintableCoreAsync(bool lenient) {
-			await System.Threading.Tasks.Task.Run(() => this.DecodeQuotedPrintableCore(lenient));
+			await this.DecodeQuotedPrintableMachineAsync(lenient);
 		}
 
 		internal void WriteHash(string algorithm) {
@@ -750,7 +750,7 @@ namespace CloudStorage {
 		}
 
 		internal async Task WriteHashAsync(string algorithm) {
-			await System.Threading.Tasks.Task.Run(() => this.WriteHash(algorithm));
+			await this.WriteHashMachineAsync(algorithm);
 		}
 
 		public void SetUppercase(bool value) {
@@ -774,7 +774,7 @@ namespace CloudStorage {
 		}
 
 		private async Task WriteHexEncodedAsync() {
-			await System.Threading.Tasks.Task.Run(() => this.WriteHexEncoded());
+			await this.WriteHexMachineAsync();
 		}
 
 		public static byte[] HexEncode(byte[] data, bool uppercase) {
@@ -862,7 +862,7 @@ namespace CloudStorage {
 		}
 
 		public async static Task DecodeHexStreamAsync(IAuthMethod input, IAuthMethod output, CodecOptions owner) {
-			await System.Threading.Tasks.Task.Run(() => DecodeHexStream(input, output, owner));
+			await DecodeHexMachineAsync(input, output, owner);
 		}
 	}
 }
