@@ -125,7 +125,7 @@ namespace GdPicture14
             { g.TextRenderingHint = antiAlias ? System.Drawing.Text.TextRenderingHint.AntiAlias : System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit; g.DrawString(text, f, br, x, y); }
             return b;
         });
-        public GdPictureStatus CopyToClipboard(int id) => Do(id, g => System.Windows.Forms.Clipboard.SetImage(g.Bmp));
+        public GdPictureStatus CopyToClipboard(int id) => Do(id, g => global::Clipboard.SetImage(g.Bmp));
 
         // ---- saving ----
         GdPictureStatus Save(int id, string path, ImageFormat f) => Do(id, g => { using (var c = new Bitmap(g.Bmp)) c.Save(path, f); });

@@ -274,7 +274,7 @@ namespace GdPicture14
         public GdPictureStatus CopyRegionToClipboard(int left, int top, int width, int height)
         {
             if (page == null) return stat = GdPictureStatus.GenericError;
-            using (var c = Img.Crop(page, new Rectangle(left, top, width, height))) if (c != null) Clipboard.SetImage(c);
+            using (var c = Img.Crop(page, new Rectangle(left, top, width, height))) if (c != null) global::Clipboard.SetImage(c);
             return stat = GdPictureStatus.OK;
         }
 
