@@ -467,13 +467,18 @@ Module ModDB
         Return True
     End Function
 
+    ''' <summary>
+    ''' Binds the combo to the workflow's patterns: it shows each pattern name, and its SelectedValue
+    ''' is the pattern's regex.
+    ''' </summary>
     Public Sub dbGetPrivacyStrings(ByVal inCombo As Object, ByVal WorkflowName As String)
-        Dim ds As DataSet = QueryDS(SettingsConn, "access", "SELECT PatternName FROM PrivacyScripts WHERE WorkflowName=@p0 ORDER BY PatternName", WorkflowName)
+        Dim ds As DataSet = QueryDS(SettingsConn, "access", "SELECT PatternName, RedactionScript FROM PrivacyScripts WHERE WorkflowName=@p0 ORDER BY PatternName", WorkflowName)
+        inCombo.DataSource = Nothing
         inCombo.Items.Clear()
         If ds.Tables.Count = 0 Then Exit Sub
-        For Each r As DataRow In ds.Tables(0).Rows
-            inCombo.Items.Add(Txt(r, "PatternName"))
-        Next
+        inCombo.DisplayMember = "PatternName"
+        inCombo.ValueMember = "RedactionScript"
+        inCombo.DataSource = ds.Tables(0)
     End Sub
 
     Public Sub dbGetPrivacyTypes(ByVal inCombo As Object)

@@ -329,23 +329,32 @@ namespace GdPicture14
             {
                 var regs = doc.Pages[i - 1].Elements.GetDictionary("/GdPictureTags")?.Elements.GetString("/GdRedact") ?? "";
                 if (regs.Length == 0) continue;
-                var img = Tools.RenderPdf(File_(), i, 200)[0]; double s = 200 / 72.0; bool hadText = !string.IsNullOrWhiteSpace(Text(i, null));
-                var page = doc.Pages[i - 1]; var t = Tags(page);
-                using (var g = Graphics.FromImage(img))
+                Tags(doc.Pages[i - 1]).Elements.Remove("/GdRedact");
+                Flatten(i, (g, dpi) =>
+                {
+                    double s = dpi / 72.0;
                     foreach (var reg in regs.Split(';'))
                     {
                         var n = reg.Split(',').Select(x => double.Parse(x, CultureInfo.InvariantCulture)).ToArray();
                         using (var br = new SolidBrush(Color.FromArgb((int)n[4], (int)n[5], (int)n[6]))) g.FillRectangle(br, (float)(n[0] * s), (float)(n[1] * s), (float)(n[2] * s), (float)(n[3] * s));
                     }
-                t.Elements.Remove("/GdRedact");
-                doc.Pages.RemoveAt(i - 1);
-                var np = doc.InsertPage(i - 1); np.Width = page.Width; np.Height = page.Height;
-                using (var g = XGraphics.FromPdfPage(np)) g.DrawImage(Pdf.ToXImage(img), 0, 0, np.Width.Point, np.Height.Point);
-                np.Elements["/GdPictureTags"] = t.Clone(); version++;
-                if (hadText) { var d = Tools.TempDir(); try { TextLayer(img, i, Ocr.TessArgs("eng", null), d); } finally { Directory.Delete(d, true); } }
-                img.Dispose();
+                });
             }
         });
+        // The page is replaced by its rendered image with paint(graphics, dpi) drawn on it, so what is painted over
+        // is gone from the page; a page that had text gets its text back by OCR of that image.
+        internal void Flatten(int i, Action<Graphics, float> paint)
+        {
+            var img = Tools.RenderPdf(File_(), i, 200)[0]; bool hadText = !string.IsNullOrWhiteSpace(Text(i, null));
+            var page = doc.Pages[i - 1]; var t = Tags(page);
+            using (var g = Graphics.FromImage(img)) paint(g, 200);
+            doc.Pages.RemoveAt(i - 1);
+            var np = doc.InsertPage(i - 1); np.Width = page.Width; np.Height = page.Height;
+            using (var g = XGraphics.FromPdfPage(np)) g.DrawImage(Pdf.ToXImage(img), 0, 0, np.Width.Point, np.Height.Point);
+            np.Elements["/GdPictureTags"] = t.Clone(); version++;
+            if (hadText) { var d = Tools.TempDir(); try { TextLayer(img, i, Ocr.TessArgs("eng", null), d); } finally { Directory.Delete(d, true); } }
+            img.Dispose();
+        }
         PdfSharp.Pdf.Annotations.PdfAnnotation Annot(string subtype, double l, double t, double w, double h, string title, string contents, int alpha, int r, int g, int b)
         {
             var a = new PdfSharp.Pdf.Annotations.PdfTextAnnotation();

@@ -316,9 +316,10 @@ namespace GdPicture14
         public void CancelLastAnnotInteractiveAdd() { pending = null; Cursor = Cursors.Default; }
         T Pend<T>(T a, Annotation.GdPictureAnnotationType type, Color stroke, float border, float opacity) where T : Annotation
         { a.type = type; a.stroke = stroke; a.border = border * DpiX / 10; a.opacity = opacity; pending = a; Cursor = Cursors.Cross; stat = GdPictureStatus.OK; return a; }
-        public GdPictureStatus AddRectangleAnnotInteractive(bool border, bool fillIt, Color borderColor, Color backColor, float borderWidth, float opacity)
+        // As the callers pass them: fill first, then border (a filled box: True, False, fill colour, border colour).
+        public GdPictureStatus AddRectangleAnnotInteractive(bool fillIt, bool border, Color backColor, Color borderColor, float borderWidth, float opacity)
         { var a = Pend(new AnnotationRectangle(), Annotation.GdPictureAnnotationType.AnnotationTypeRectangle, borderColor, border ? borderWidth : 0, opacity); if (fillIt) a.fill = backColor; return stat; }
-        public GdPictureStatus AddEllipseAnnotInteractive(bool border, bool fillIt, Color borderColor, Color backColor, float borderWidth, float opacity)
+        public GdPictureStatus AddEllipseAnnotInteractive(bool fillIt, bool border, Color backColor, Color borderColor, float borderWidth, float opacity)
         { var a = Pend(new AnnotationEllipse(), Annotation.GdPictureAnnotationType.AnnotationTypeEllipse, borderColor, border ? borderWidth : 0, opacity); if (fillIt) a.fill = backColor; return stat; }
         public GdPictureStatus AddLineAnnotInteractive(Color color, float width, System.Drawing.Drawing2D.LineCap start, System.Drawing.Drawing2D.LineCap end, float opacity)
         { Pend(new AnnotationLine(), Annotation.GdPictureAnnotationType.AnnotationTypeLine, color, width, opacity); return stat; }
@@ -336,19 +337,15 @@ namespace GdPicture14
             var a = Pend(new AnnotationText(), Annotation.GdPictureAnnotationType.AnnotationTypeText, borderColor, border ? borderWidth : 0, 1);
             a.text = text; a.ForeColor = foreColor; a.FontName = fontName; a.FontStyle = style; a.FontSize = fontSize; return stat;
         }
-        // Draws the page's annotations into the document (image pixels, or the PDF page) and optionally removes them.
+        // Draws the page's annotations into the document (image pixels, or the PDF page, which is flattened so that
+        // what a box covers is gone) and optionally removes them.
         public GdPictureStatus BurnAnnotationsToPage(bool removeAnnots)
         {
             var s = Shown; if (page == null) return stat = GdPictureStatus.GenericError;
             if (Pdf != null)
             {
-                Pdf.SelectPage(CurrentPage); var pg = Pdf.doc.Pages[CurrentPage - 1];
-                using (var bmp = new Bitmap((int)(pg.Width.Point / 72 * PdfDpi), (int)(pg.Height.Point / 72 * PdfDpi)))
-                {
-                    bmp.MakeTransparent(); using (var g = Graphics.FromImage(bmp)) foreach (var a in s) a.Draw(g, PdfDpi, PdfDpi);
-                    using (var xg = XGraphics.FromPdfPage(pg, XGraphicsPdfPageOptions.Append)) xg.DrawImage(GdPicture14.Pdf.ToXImage(bmp), 0, 0, pg.Width.Point, pg.Height.Point);
-                }
-                Pdf.Changed();
+                if (s.Count > 0) Pdf.Flatten(CurrentPage, (g, dpi) => { foreach (var a in s) a.Draw(g, dpi, dpi); });
+                Pdf.SelectPage(CurrentPage);
             }
             else if (Img.Get(imageId) is GdImage gi) using (var g = Graphics.FromImage(gi.Bmp)) foreach (var a in s) a.Draw(g, gi.Bmp.HorizontalResolution, gi.Bmp.VerticalResolution);
             if (removeAnnots) foreach (var a in s) annots.Remove(a);

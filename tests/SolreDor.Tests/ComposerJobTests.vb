@@ -35,10 +35,16 @@ Public Class ComposerJobTests
         Return file
     End Function
 
-    ''' <summary>Answers the file and folder dialogs with Answer, and Yes to a Yes/No question.</summary>
+    Private Shared ReadOnly Seen As New Dictionary(Of Form, Date)
+
+    ''' <summary>
+    ''' Answers the file and folder dialogs with Answer, and Yes to a Yes/No question. A dialog is answered
+    ''' after a second: Mono's file dialog makes the thumbnails of the folder's images meanwhile.
+    ''' </summary>
     Private Shared Sub AnswerDialogs(sender As Object, e As EventArgs)
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
-            If f.GetType.Name = "DialogForm" Then
+            If f.GetType.Name = "DialogForm" AndAlso Not Seen.ContainsKey(f) Then Seen(f) = Now
+            If f.GetType.Name = "DialogForm" AndAlso Now > Seen(f).AddSeconds(1) Then
                 Dim owner As Object = f.GetType.GetField("owner", Flags).GetValue(f)
                 If TypeOf owner Is FolderBrowserDialog Then
                     GetType(FolderBrowserDialog).GetField("selectedPath", Flags).SetValue(owner, Answer)
@@ -47,7 +53,7 @@ Public Class ComposerJobTests
                     CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(owner), ComboBox).Text = Answer
                     CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(owner), Button).PerformClick()
                 End If
-            ElseIf f.GetType.Name = "MessageBoxForm" AndAlso CInt(f.GetType.GetField("msgbox_buttons", Flags).GetValue(f)) = MessageBoxButtons.YesNo Then
+            ElseIf f.GetType.Name = "MessageBoxForm" AndAlso f.Visible Then
                 f.DialogResult = DialogResult.Yes
             End If
         Next
@@ -111,6 +117,65 @@ Public Class ComposerJobTests
                            Assert.Contains("a", names)
                            Assert.Contains("b", names)
                            Assert.Contains("c", names)
+                       End Sub)
+    End Sub
+
+    ''' <summary>A mouse drag on the viewer between two points given in document inches.</summary>
+    Private Shared Sub Drag(viewer As GdPicture14.GdViewer, left As Single, top As Single, right As Single, bottom As Single)
+        Dim x1, y1, x2, y2 As Integer
+        viewer.CoordDocumentInchToViewerPixel(left, top, x1, y1)
+        viewer.CoordDocumentInchToViewerPixel(right, bottom, x2, y2)
+        For Each ev In {("OnMouseDown", x1, y1), ("OnMouseMove", x2, y2), ("OnMouseUp", x2, y2)}
+            GetType(Control).GetMethod(ev.Item1, Flags).Invoke(viewer, {New MouseEventArgs(MouseButtons.Left, 1, ev.Item2, ev.Item3, 0)})
+        Next
+    End Sub
+
+    Private Shared Function PdfText(pdf As GdPicture14.GdPicturePDF) As String
+        Dim file As String = Path.Combine(NewFolder(), "out.pdf")
+        pdf.SaveToFile(file)
+        Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim text As String = p.StandardOutput.ReadToEnd
+        p.WaitForExit()
+        Return text
+    End Function
+
+    ''' <summary>The blackout tool draws a filled box; merged into the page, the SSN under it is gone from the text.</summary>
+    <Fact>
+    Public Sub BlackoutBoxMergedIntoThePageRemovesTheSSN()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "ssn.pdf"), "SSN 123-45-6789")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Assert.Contains("123-45-6789", PdfText(f.GDcurrentPDF))
+                           CType(Field(f, "btnBlackout2"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Drag(f.GdViewer1, 0.9F, 0.95F, 3.5F, 1.45F)
+                           Dim box = CType(f.GdViewer1.GetAnnotationFromIdx(0), GdPicture14.Annotations.AnnotationRectangle)
+                           Assert.Equal(Color.Black.ToArgb, box.FillColor.ToArgb)
+                           Application.DoEvents() ' the question comes before the test window's own dialog closer ticks
+                           CType(Field(f, "btnMergeAnnotation"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Assert.Equal(0, f.GdViewer1.GetAnnotationCount)
+                           Assert.DoesNotContain("123-45-6789", PdfText(f.GDcurrentPDF))
+                       End Sub)
+    End Sub
+
+    ''' <summary>The privacy patterns of the starter database reach the pattern search and the inspection.</summary>
+    <Fact>
+    Public Sub SSNPatternIsFoundByThePatternSearchAndTheInspection()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "two-ssns.pdf"), "Mine 123-45-6789 and yours 987-65-4321")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Dim combo = CType(Field(f, "comboRegex"), ComboBox)
+                           f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
+                           combo.SelectedIndex = combo.FindStringExact("SSN")
+                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Contains("123-45-6789", found)
+                           Assert.Contains("987-65-4321", found)
+                           f.lstSearchResults.Items.Clear()
+                           CType(Field(f, "btnPrivacyInspect"), Object).PerformClick()
+                           found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Contains("123-45-6789", found)
+                           Assert.Contains("987-65-4321", found)
+                           Assert.NotEmpty(CType(Field(f, "AdvTreeIDInspector"), DevComponents.AdvTree.AdvTree).Nodes(0).Nodes)
                        End Sub)
     End Sub
 End Class

@@ -1,5 +1,6 @@
 -- Schema of the program's Access (.mdb) databases, as the Jet stand-in (stubs/JetOleDb, SQLite) creates a
--- new one: settings/profiles, index profiles and index, and the Access audit DB. Empty tables.
+-- new one: settings/profiles, index profiles and index, and the Access audit DB. Empty tables, but for the
+-- starter privacy patterns at the end.
 CREATE TABLE DocType (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, SampleFile TEXT, SourceFolder TEXT,
   DestinationFolder TEXT, BackupFolder TEXT, FileRenameString TEXT, FolderString TEXT, WorkflowName TEXT,
   MineBarcodes BIT DEFAULT 0, MineText BIT DEFAULT 0, SearchablePDF BIT DEFAULT 0, SplitFiles BIT DEFAULT 0,
@@ -35,3 +36,8 @@ CREATE TABLE FileInfractions (ID INTEGER PRIMARY KEY AUTOINCREMENT, SourcePath T
 CREATE TABLE DetailedINfractions (ID INTEGER PRIMARY KEY AUTOINCREMENT, UserEmail TEXT, PrivScript TEXT,
   InfractionText TEXT, PageNumber INTEGER, ItemCount INTEGER, Location TEXT, FilePath TEXT, UniqueID TEXT,
   InspectionDate DATETIME);
+-- The starter privacy patterns of the "Default" workflow (pattern search, privacy inspection).
+INSERT INTO PrivacyScripts (PatternName, WorkflowName, Description, RedactionScript, Masking) VALUES
+  ('SSN', 'Default', 'Social security number', '\b\d{3}-\d{2}-\d{4}\b', 'Blackout'),
+  ('Email', 'Default', 'E-mail address', '\b[A-Za-z0-9._%+-]+@[A-Za-z0-9.-]+\.[A-Za-z]{2,}\b', 'Blackout'),
+  ('Credit Card', 'Default', 'Credit card number', '\b\d{4}[ -]?\d{4}[ -]?\d{4}[ -]?\d{4}\b', 'Blackout');
