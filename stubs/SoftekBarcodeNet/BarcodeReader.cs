@@ -122,7 +122,9 @@ namespace SoftekBarcodeNet
                 try { using (var img = Image.FromFile(prefix + ".png")) return new Bitmap(img); }
                 finally { File.Delete(prefix + ".png"); }
             }
-            using (var img = Image.FromFile(fileName))
+            // Through a FileStream, whose paths Mono maps (MONO_IOMAP) as the program's backslash paths need.
+            using (var fs = File.OpenRead(fileName))
+            using (var img = Image.FromStream(fs))
             {
                 int frames = img.GetFrameCount(FrameDimension.Page);
                 if (page > frames) throw new ArgumentOutOfRangeException(nameof(page), "The file has " + frames + " page(s)");

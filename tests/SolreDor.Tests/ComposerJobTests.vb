@@ -178,4 +178,23 @@ Public Class ComposerJobTests
                            Assert.NotEmpty(CType(Field(f, "AdvTreeIDInspector"), DevComponents.AdvTree.AdvTree).Nodes(0).Nodes)
                        End Sub)
     End Sub
+
+    ''' <summary>
+    ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode);
+    ''' saving the splits is refused in restricted mode.
+    ''' </summary>
+    <Fact>
+    Public Sub BarcodeSeparatorsSplitTheDocument()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "batch.pdf"), "", "Document one", "", "Document two")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           f.chkMineForBarcodes.Checked = True
+                           f.BC128.Checked = True
+                           CType(Field(f, "btnProcessSplits"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Dim splits = CType(Field(f, "TreeGXSplit"), DevComponents.Tree.TreeGX).Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).ToList
+                           Assert.Equal({"split|1|null|null|1|2", "split|3|null|null|2|2"}, splits.Select(Function(n) n.DataKeyString))
+                           f.btnSaveSplits.PerformClick()
+                           Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("only available with licensed versions"))))
+                       End Sub)
+    End Sub
 End Class
