@@ -116,10 +116,10 @@ Partial Public Class frmMain
         _gdPictureImaging.TwainLogStop()
 
         Dim gImage As Integer
-        Dim DestinationFile As String = Temp_Path() & "\" & "[date]-[Time]"
+        Dim DestinationFile As String = "[date]-[Time]"
         DestinationFile = GetOutputString(DestinationFile, "", "", "", False, "1")
         ' The expanded date can contain "/", which would turn the name into a subfolder path.
-        DestinationFile = Replace(DestinationFile, "/", "")
+        DestinationFile = Temp_Path() & "\" & Replace(DestinationFile, "/", "")
         ' Rollback JPEGs share the scan's base name with a per-page suffix, for example
         ' Rollback\<name>-pg2.jpg.
         Dim RollbackBasepath As String = App_Path() & "Rollback" & "\" & Path.GetFileNameWithoutExtension(DestinationFile)

@@ -1,5 +1,5 @@
 // Stand-in for GdPicture14.GdPictureImaging: images by integer id, loaded, converted, cleaned, rotated,
-// cropped and saved (TIFF/PNG/JPEG/BMP/PDF) with System.Drawing; TWAIN is a device: no scanner here.
+// cropped and saved (TIFF/PNG/JPEG/BMP/PDF) with System.Drawing; TWAIN is a device: one stand-in source (below).
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -199,25 +199,56 @@ namespace GdPicture14
             stat = GdPictureStatus.OK; return best;
         }
 
-        // ---- TWAIN: a device; this machine has no scanner ----
-        public bool TwainLogStart(string path) => false;
-        public bool TwainLogStop() => false;
-        public int TwainGetSourceCount(IntPtr hwnd) => 0;
-        public string TwainGetSourceName(IntPtr hwnd, int index) => "";
-        public string TwainGetCurrentSourceName(IntPtr hwnd) => "";
-        public bool TwainOpenSource(IntPtr hwnd, string source) { stat = GdPictureStatus.TwainError; return false; }
-        public bool TwainCloseSource() => false;
-        public TwainStatus TwainGetState() => (TwainStatus)1;
-        public bool TwainIsDeviceOnline() => false;
-        public bool TwainIsFeederLoaded() => false;
-        public int TwainAcquireToGdPictureImage(IntPtr hwnd) { stat = GdPictureStatus.TwainError; return 0; }
-        public bool TwainEnableDuplex(bool enable) => false;
-        public bool TwainSetAutoFeed(bool enable) => false;
-        public bool TwainSetAutoScan(bool enable) => false;
-        public bool TwainSetBitDepth(int depth) => false;
-        public bool TwainSetHideUI(bool hide) => false;
-        public bool TwainSetIndicators(bool show) => false;
-        public bool TwainSetPixelType(TwainPixelType type) => false;
-        public bool TwainSetResolution(int dpi) => false;
+        // ---- TWAIN: a scanner is a device; the stand-in offers one source whose feeder holds the pages of the
+        // image files in the folder that the setting ScannerFeedFolder names (environment variable, else appSetting),
+        // else one blank letter page. Pages come back at the set resolution and pixel type (states: 3 closed,
+        // 4 open, 5 enabled, 6 pages pending). ----
+        public const string TwainSourceName = "SolreDor folder scanner";
+        string twainLog; int twainState = 3, twainDpi = 200; TwainPixelType twainType = TwainPixelType.TWPT_BW;
+        readonly Queue<Bitmap> feeder = new Queue<Bitmap>();
+        bool Twain(string call, bool ok = true) { if (twainLog != null) File.AppendAllText(twainLog, DateTime.Now.ToString("s") + " " + call + (ok ? "" : " failed") + Environment.NewLine); return ok; }
+        public bool TwainLogStart(string path) { twainLog = path; return Twain("log start"); }
+        public bool TwainLogStop() { Twain("log stop"); twainLog = null; return true; }
+        public int TwainGetSourceCount(IntPtr hwnd) => 1;
+        public string TwainGetSourceName(IntPtr hwnd, int index) => index == 1 ? TwainSourceName : "";
+        public string TwainGetCurrentSourceName(IntPtr hwnd) => twainState >= 4 ? TwainSourceName : "";
+        public bool TwainOpenSource(IntPtr hwnd, string source)
+        {
+            if (source != TwainSourceName) { stat = GdPictureStatus.TwainError; return Twain("open " + source, false); }
+            feeder.Clear();
+            string folder = Environment.GetEnvironmentVariable("ScannerFeedFolder") ?? System.Configuration.ConfigurationManager.AppSettings["ScannerFeedFolder"];
+            if (!string.IsNullOrEmpty(folder) && Directory.Exists(folder))
+                foreach (var f in Directory.GetFiles(folder).Where(f => new[] { ".tif", ".tiff", ".png", ".jpg", ".jpeg", ".bmp" }.Contains(Path.GetExtension(f).ToLowerInvariant())).OrderBy(f => f, StringComparer.Ordinal))
+                    foreach (var b in Img.Load(f)) feeder.Enqueue(b);
+            if (feeder.Count == 0) { var blank = new Bitmap(850, 1100, PixelFormat.Format32bppArgb); blank.SetResolution(100, 100); using (var g = Graphics.FromImage(blank)) g.Clear(Color.White); feeder.Enqueue(blank); }
+            twainState = 4; stat = GdPictureStatus.OK; return Twain("open " + source + ", " + feeder.Count + " page(s)");
+        }
+        public bool TwainCloseSource() { while (feeder.Count > 0) feeder.Dequeue().Dispose(); twainState = 3; return Twain("close"); }
+        public TwainStatus TwainGetState() => (TwainStatus)twainState;
+        public bool TwainIsDeviceOnline() => twainState >= 4;
+        public bool TwainIsFeederLoaded() => twainState >= 4 && feeder.Count > 0;
+        // The next page of the feeder, scaled from its own resolution to the set one, in the set pixel type.
+        public int TwainAcquireToGdPictureImage(IntPtr hwnd)
+        {
+            if (twainState < 4 || feeder.Count == 0) { stat = GdPictureStatus.TwainError; Twain("acquire", false); return 0; }
+            using (var src = feeder.Dequeue())
+            {
+                var b = Img.Resized(src, (int)Math.Round(src.Width * twainDpi / src.HorizontalResolution), (int)Math.Round(src.Height * twainDpi / src.VerticalResolution));
+                b.SetResolution(twainDpi, twainDpi);
+                if (twainType == TwainPixelType.TWPT_BW) Img.Threshold(b, (g, w, h) => g.Select(v => v < 128).ToArray());
+                else if (twainType == TwainPixelType.TWPT_GRAY) Img.StoreGray(b, Img.Gray(b), 8);
+                else Img.Tag(b, 24);
+                twainState = feeder.Count > 0 ? 6 : 5; stat = GdPictureStatus.OK; Twain("acquire page");
+                return Img.Add(b);
+            }
+        }
+        public bool TwainEnableDuplex(bool enable) => Twain("duplex " + enable);
+        public bool TwainSetAutoFeed(bool enable) => Twain("auto feed " + enable);
+        public bool TwainSetAutoScan(bool enable) => Twain("auto scan " + enable);
+        public bool TwainSetBitDepth(int depth) => Twain("bit depth " + depth, twainType == TwainPixelType.TWPT_BW ? depth == 1 : depth == 8);
+        public bool TwainSetHideUI(bool hide) => Twain("hide UI " + hide);
+        public bool TwainSetIndicators(bool show) => Twain("indicators " + show);
+        public bool TwainSetPixelType(TwainPixelType type) { twainType = type; return Twain("pixel type " + type); }
+        public bool TwainSetResolution(int dpi) { if (dpi > 0) twainDpi = dpi; return Twain("resolution " + dpi, dpi > 0); }
     }
 }

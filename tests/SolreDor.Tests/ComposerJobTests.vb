@@ -50,8 +50,19 @@ Public Class ComposerJobTests
                     GetType(FolderBrowserDialog).GetField("selectedPath", Flags).SetValue(owner, Answer)
                     CType(GetType(FolderBrowserDialog).GetField("okButton", Flags).GetValue(owner), Button).PerformClick()
                 ElseIf TypeOf owner Is FileDialog Then
-                    CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(owner), ComboBox).Text = Answer
-                    CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(owner), Button).PerformClick()
+                    ' Mono's file view makes the thumbnails of the folder's images on a thread that holds a lock while
+                    ' it waits for this thread; closing the dialog takes that lock: it is closed once the lock is free.
+                    Dim view As Object = GetType(FileDialog).GetField("mwfFileView", Flags).GetValue(owner)
+                    Dim maker As Object = view.GetType.GetField("thumbCreator", Flags).GetValue(view)
+                    Dim lock As Object = If(maker Is Nothing, New Object, maker.GetType.GetField("lockobject", Flags).GetValue(maker))
+                    If Threading.Monitor.TryEnter(lock) Then
+                        Try
+                            CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(owner), ComboBox).Text = Answer
+                            CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(owner), Button).PerformClick()
+                        Finally
+                            Threading.Monitor.Exit(lock)
+                        End Try
+                    End If
                 End If
             ElseIf f.GetType.Name = "MessageBoxForm" AndAlso f.Visible Then
                 f.DialogResult = DialogResult.Yes
@@ -196,5 +207,32 @@ Public Class ComposerJobTests
                            f.btnSaveSplits.PerformClick()
                            Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("only available with licensed versions"))))
                        End Sub)
+    End Sub
+
+    ''' <summary>The scanner stand-in's source hands over the pages of its feed folder; they join the open document.</summary>
+    <Fact>
+    Public Sub ScannedPagesAreAddedToTheOpenDocument()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "cover.pdf"), "Cover letter")
+        Dim feed As String = NewFolder()
+        For Each name As String In {"page1.png", "page2.png"}
+            Using b As New Bitmap(850, 1100), g As Graphics = Graphics.FromImage(b)
+                b.SetResolution(100, 100)
+                g.Clear(Color.White)
+                g.DrawString(name, New Font(FontFamily.GenericSansSerif, 30), Brushes.Black, 100, 100)
+                b.Save(Path.Combine(feed, name), Imaging.ImageFormat.Png)
+            End Using
+        Next
+        Environment.SetEnvironmentVariable("ScannerFeedFolder", feed)
+        Try
+            WithMainWindow(Sub(f)
+                               OpenFile(f, pdf)
+                               f.btnDocScan.PerformClick()
+                               Assert.Equal(3, f.GDcurrentPDF.GetPageCount)
+                               Assert.Equal(3, f.ThumbPages2.ItemCount)
+                               Assert.Equal(2, DocNodes(f).Count)
+                           End Sub)
+        Finally
+            Environment.SetEnvironmentVariable("ScannerFeedFolder", Nothing)
+        End Try
     End Sub
 End Class
