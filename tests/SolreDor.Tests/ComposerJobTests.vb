@@ -2,8 +2,6 @@ Imports System.Drawing
 Imports System.Reflection
 Imports System.Windows.Forms
 Imports SolreDor
-Imports SolreDor.ModCCP
-Imports SolreDor.ModuleStartUp
 
 ''' <summary>
 ''' The composer's document jobs in the main window (issue 15), used as a user does: files picked in
@@ -70,7 +68,7 @@ Public Class ComposerJobTests
         Next
     End Sub
 
-    ''' <summary>The main window as Sub main opens it, with a user answering the dialogs.</summary>
+    ''' <summary>The program's main window (Form1_Load runs, the licence dialog is cancelled), with a user answering its dialogs.</summary>
     Private Shared Sub WithMainWindow(body As Action(Of frmMain))
         OnSta(Sub()
                   Using f As frmMain = OpenMainWindow()
