@@ -1,0 +1,236 @@
+Imports System.Drawing
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports SolreDor
+
+''' <summary>
+''' The composer's document jobs in the main window (issue 15), used as a user does: files picked in
+''' the open and folder dialogs, a drag on the viewer, the search, split and scan buttons.
+''' </summary>
+Public Class ComposerJobTests
+    Private Shared Answer As String
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    Private Shared Function NewFolder() As String
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "solredor-tests", Guid.NewGuid.ToString("N"))).FullName
+    End Function
+
+    ''' <summary>A PDF with one line of text on each page (an empty line: a Code 128 separator page).</summary>
+    Private Shared Function MakePdf(file As String, ParamArray lines As String()) As String
+        Dim pdf As New GdPicture14.GdPicturePDF
+        pdf.NewPDF()
+        For Each line As String In lines
+            pdf.NewPage(612, 792)
+            If line = "" Then
+                pdf.DrawBarcode1D(CType(0, GdPicture14.Barcode1DWriterType), "SEPARATOR", 150, 500, 300, 100, Color.Black)
+            Else
+                pdf.SetTextSize(16)
+                pdf.DrawText("Arial", 72, 700, line)
+            End If
+        Next
+        pdf.SaveToFile(file)
+        pdf.CloseDocument()
+        Return file
+    End Function
+
+    Private Shared ReadOnly Seen As New Dictionary(Of Form, Date)
+
+    ''' <summary>
+    ''' Answers the file and folder dialogs with Answer, and Yes to a Yes/No question. A dialog is answered
+    ''' after a second: Mono's file dialog makes the thumbnails of the folder's images meanwhile.
+    ''' </summary>
+    Private Shared Sub AnswerDialogs(sender As Object, e As EventArgs)
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+            If f.GetType.Name = "DialogForm" AndAlso Not Seen.ContainsKey(f) Then Seen(f) = Now
+            If f.GetType.Name = "DialogForm" AndAlso Now > Seen(f).AddSeconds(1) Then
+                Dim owner As Object = f.GetType.GetField("owner", Flags).GetValue(f)
+                If TypeOf owner Is FolderBrowserDialog Then
+                    GetType(FolderBrowserDialog).GetField("selectedPath", Flags).SetValue(owner, Answer)
+                    CType(GetType(FolderBrowserDialog).GetField("okButton", Flags).GetValue(owner), Button).PerformClick()
+                ElseIf TypeOf owner Is FileDialog Then
+                    ' Mono's file view makes the thumbnails of the folder's images on a thread that holds a lock while
+                    ' it waits for this thread; closing the dialog takes that lock: it is closed once the lock is free.
+                    Dim view As Object = GetType(FileDialog).GetField("mwfFileView", Flags).GetValue(owner)
+                    Dim maker As Object = view.GetType.GetField("thumbCreator", Flags).GetValue(view)
+                    Dim lock As Object = If(maker Is Nothing, New Object, maker.GetType.GetField("lockobject", Flags).GetValue(maker))
+                    If Threading.Monitor.TryEnter(lock) Then
+                        Try
+                            CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(owner), ComboBox).Text = Answer
+                            CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(owner), Button).PerformClick()
+                        Finally
+                            Threading.Monitor.Exit(lock)
+                        End Try
+                    End If
+                End If
+            ElseIf f.GetType.Name = "MessageBoxForm" AndAlso f.Visible Then
+                f.DialogResult = DialogResult.Yes
+            End If
+        Next
+    End Sub
+
+    ''' <summary>The program's main window (Form1_Load runs, the licence dialog is cancelled), with a user answering its dialogs.</summary>
+    Private Shared Sub WithMainWindow(body As Action(Of frmMain))
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      Using answerer As New Windows.Forms.Timer With {.Interval = 15}
+                          AddHandler answerer.Tick, AddressOf AnswerDialogs
+                          answerer.Start()
+                          body(f)
+                      End Using
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>A control of the window that the program keeps private.</summary>
+    Private Shared Function Field(f As frmMain, name As String) As Object
+        Return GetType(frmMain).GetProperty(name, Flags Or BindingFlags.Public).GetValue(f)
+    End Function
+
+    Private Shared Function DocNodes(f As frmMain) As List(Of DevComponents.Tree.Node)
+        Return CType(Field(f, "TreeGXDocs"), DevComponents.Tree.TreeGX).Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).ToList
+    End Function
+
+    Private Shared Sub OpenFile(f As frmMain, file As String)
+        Answer = file
+        f.btnDocsOpenFile.PerformClick()
+    End Sub
+
+    ''' <summary>Opened and imported PDFs and images get a node with its thumbnail in the document tree.</summary>
+    <Fact>
+    Public Sub OpenedAndImportedFilesReachTheDocumentTree()
+        Dim dir As String = NewFolder()
+        Dim pdf As String = MakePdf(Path.Combine(dir, "two.pdf"), "Page one", "Page two")
+        Dim png As String = Path.Combine(dir, "photo.png")
+        Using b As New Bitmap(400, 300)
+            Graphics.FromImage(b).Clear(Color.SteelBlue)
+            b.Save(png, Imaging.ImageFormat.Png)
+        End Using
+        Dim folder As String = Directory.CreateDirectory(Path.Combine(dir, "import")).FullName
+        MakePdf(Path.Combine(folder, "a.pdf"), "Alpha")
+        MakePdf(Path.Combine(folder, "b.pdf"), "Beta", "Beta 2")
+        Using b As New Bitmap(400, 300)
+            Graphics.FromImage(b).Clear(Color.White)
+            b.Save(Path.Combine(folder, "c.tif"), Imaging.ImageFormat.Tiff)
+        End Using
+        WithMainWindow(Sub(f)
+                           For Each file As String In {pdf, png}
+                               OpenFile(f, file)
+                               Dim node = DocNodes(f).Single
+                               Assert.Equal(Path.GetFileNameWithoutExtension(file), node.Text)
+                               Assert.NotNull(node.Image)
+                           Next
+                           Assert.Equal(1, f.ThumbPages2.ItemCount)
+                           Answer = folder
+                           f.btnImportFolder.PerformClick()
+                           Dim names = DocNodes(f).Where(Function(n) n.Image IsNot Nothing).Select(Function(n) n.Text).ToList
+                           Assert.Contains("a", names)
+                           Assert.Contains("b", names)
+                           Assert.Contains("c", names)
+                       End Sub)
+    End Sub
+
+    ''' <summary>A mouse drag on the viewer between two points given in document inches.</summary>
+    Private Shared Sub Drag(viewer As GdPicture14.GdViewer, left As Single, top As Single, right As Single, bottom As Single)
+        Dim x1, y1, x2, y2 As Integer
+        viewer.CoordDocumentInchToViewerPixel(left, top, x1, y1)
+        viewer.CoordDocumentInchToViewerPixel(right, bottom, x2, y2)
+        For Each ev In {("OnMouseDown", x1, y1), ("OnMouseMove", x2, y2), ("OnMouseUp", x2, y2)}
+            GetType(Control).GetMethod(ev.Item1, Flags).Invoke(viewer, {New MouseEventArgs(MouseButtons.Left, 1, ev.Item2, ev.Item3, 0)})
+        Next
+    End Sub
+
+    Private Shared Function PdfText(pdf As GdPicture14.GdPicturePDF) As String
+        Dim file As String = Path.Combine(NewFolder(), "out.pdf")
+        pdf.SaveToFile(file)
+        Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim text As String = p.StandardOutput.ReadToEnd
+        p.WaitForExit()
+        Return text
+    End Function
+
+    ''' <summary>The blackout tool draws a filled box; merged into the page, the SSN under it is gone from the text.</summary>
+    <Fact>
+    Public Sub BlackoutBoxMergedIntoThePageRemovesTheSSN()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "ssn.pdf"), "SSN 123-45-6789")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Assert.Contains("123-45-6789", PdfText(f.GDcurrentPDF))
+                           CType(Field(f, "btnBlackout2"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Drag(f.GdViewer1, 0.9F, 0.95F, 3.5F, 1.45F)
+                           Dim box = CType(f.GdViewer1.GetAnnotationFromIdx(0), GdPicture14.Annotations.AnnotationRectangle)
+                           Assert.Equal(Color.Black.ToArgb, box.FillColor.ToArgb)
+                           Application.DoEvents() ' the question comes before the test window's own dialog closer ticks
+                           CType(Field(f, "btnMergeAnnotation"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Assert.Equal(0, f.GdViewer1.GetAnnotationCount)
+                           Assert.DoesNotContain("123-45-6789", PdfText(f.GDcurrentPDF))
+                       End Sub)
+    End Sub
+
+    ''' <summary>The privacy patterns of the starter database reach the pattern search and the inspection.</summary>
+    <Fact>
+    Public Sub SSNPatternIsFoundByThePatternSearchAndTheInspection()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "two-ssns.pdf"), "Mine 123-45-6789 and yours 987-65-4321")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Dim combo = CType(Field(f, "comboRegex"), ComboBox)
+                           f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
+                           combo.SelectedIndex = combo.FindStringExact("SSN")
+                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Contains("123-45-6789", found)
+                           Assert.Contains("987-65-4321", found)
+                           f.lstSearchResults.Items.Clear()
+                           CType(Field(f, "btnPrivacyInspect"), Object).PerformClick()
+                           found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Contains("123-45-6789", found)
+                           Assert.Contains("987-65-4321", found)
+                           Assert.NotEmpty(CType(Field(f, "AdvTreeIDInspector"), DevComponents.AdvTree.AdvTree).Nodes(0).Nodes)
+                       End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode);
+    ''' saving the splits is refused in restricted mode.
+    ''' </summary>
+    <Fact>
+    Public Sub BarcodeSeparatorsSplitTheDocument()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "batch.pdf"), "", "Document one", "", "Document two")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           f.chkMineForBarcodes.Checked = True
+                           f.BC128.Checked = True
+                           CType(Field(f, "btnProcessSplits"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           Dim splits = CType(Field(f, "TreeGXSplit"), DevComponents.Tree.TreeGX).Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).ToList
+                           Assert.Equal({"split|1|null|null|1|2", "split|3|null|null|2|2"}, splits.Select(Function(n) n.DataKeyString))
+                           f.btnSaveSplits.PerformClick()
+                           Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("only available with licensed versions"))))
+                       End Sub)
+    End Sub
+
+    ''' <summary>The scanner stand-in's source hands over the pages of its feed folder; they join the open document.</summary>
+    <Fact>
+    Public Sub ScannedPagesAreAddedToTheOpenDocument()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "cover.pdf"), "Cover letter")
+        Dim feed As String = NewFolder()
+        For Each name As String In {"page1.png", "page2.png"}
+            Using b As New Bitmap(850, 1100), g As Graphics = Graphics.FromImage(b)
+                b.SetResolution(100, 100)
+                g.Clear(Color.White)
+                g.DrawString(name, New Font(FontFamily.GenericSansSerif, 30), Brushes.Black, 100, 100)
+                b.Save(Path.Combine(feed, name), Imaging.ImageFormat.Png)
+            End Using
+        Next
+        Environment.SetEnvironmentVariable("ScannerFeedFolder", feed)
+        Try
+            WithMainWindow(Sub(f)
+                               OpenFile(f, pdf)
+                               f.btnDocScan.PerformClick()
+                               Assert.Equal(3, f.GDcurrentPDF.GetPageCount)
+                               Assert.Equal(3, f.ThumbPages2.ItemCount)
+                               Assert.Equal(2, DocNodes(f).Count)
+                           End Sub)
+        Finally
+            Environment.SetEnvironmentVariable("ScannerFeedFolder", Nothing)
+        End Try
+    End Sub
+End Class
