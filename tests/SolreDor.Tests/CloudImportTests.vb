@@ -80,7 +80,7 @@ Public Class CloudImportTests
             Dim cloudName As String = "Inbox-" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
             Dim listed As New List(Of String)
-            Dim loaded As Byte() = Nothing
+            Dim loaded As Byte() = Nothing, nodes As New List(Of String)
             Dim err As Exception = Nothing
             OnSta(Sub()
                       Using f As frmMain = OpenMainWindow()
@@ -104,6 +104,8 @@ Public Class CloudImportTests
                                                               loaded = IO.File.ReadAllBytes(Path.Combine(Path.GetTempPath(), "ComposerDownloads", "one.pdf"))
                                                           End Sub, Sub(ex) err = ex)
                           f.btnImportCloud.PerformClick()
+                          ' the loaded file is a document of the composer's tree
+                          nodes.AddRange(CType(GetType(frmMain).GetProperty("TreeGXDocs", BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance).GetValue(f), DevComponents.Tree.TreeGX).Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Select(Function(n) n.Text))
 
                           CurrentDoc.FileName = saved
                           WhenShown(Of frmLoadCloudFiles)(Sub(d)
@@ -117,6 +119,7 @@ Public Class CloudImportTests
             If err IsNot Nothing Then Throw err
             Assert.Equal(New String() {"one.pdf", "two.pdf"}, listed.ToArray)
             Assert.Equal(one, loaded)
+            Assert.Contains("one", nodes)
             ' the document is in the bucket, whole
             Assert.Matches("<Key>" & Path.GetFileName(saved) & "</Key>((?!</Contents>).)*<Size>" & New FileInfo(saved).Length & "</Size>", web.DownloadString(url & "/inbox"))
         Finally
