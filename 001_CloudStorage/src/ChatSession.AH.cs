@@ -5,7 +5,7 @@ namespace CloudStorage {
 	/// <summary>
 	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call (part AH's list for part AB):
 	/// each one reaches a member ChatSession holds. Out of the build with HttpRequestSender; part AB may declare the
-	/// same names in its own files, and then this file goes.
+	/// same names in its own files, and then they go from here (en, eo, eh, h went with part AB's commit 7452a10).
 	/// Still wanted from the session for HTTP: the events going to the session itself when it listens (FormUploader
 	/// implements IListener and hands them on to its owner: `bje = this as IListener ?? owner as IListener`), and a
 	/// byte-count receive mode (deliver at most n bytes, keep the rest for the next mode), which the body and chunk
@@ -18,8 +18,6 @@ namespace CloudStorage {
 		/// <summary>The TLS start mode: 1 implicit TLS, 3 none.</summary>
 		public void JA(int mode) { SetSslStartMode(mode); }
 		public int eJ() { return GetSslStartMode(); }
-		/// <summary>The connection is (or will be) TLS.</summary>
-		public bool en() { return GetSslStartMode() != 3; }
 		/// <summary>Connected.</summary>
 		public bool Am() { return connectionState == 2; }
 		/// <summary>Connects to the remote host set by oA/ou.</summary>
@@ -45,12 +43,6 @@ namespace CloudStorage {
 		public string ek() { return GetProxySettings(); }
 		/// <summary>The TLS options (bit 4: no ALPN).</summary>
 		public int aws { get { return GetSslOptions(); } set { SetSslOptions(value); } }
-		/// <summary>Streams handed to the session are closed after the transfer.</summary>
-		public bool eo() { return autoCloseStreams; }
-		/// <summary>Waits until what is queued is sent.</summary>
-		public Task eh() { return WaitReadyAsync(); }
-		/// <summary>The last line read (I).</summary>
-		public string h { get { return lastReply; } }
 		/// <summary>Reads the next line (line mode): waits for it, keeps it as h and returns it.</summary>
 		public async Task<string> I(int timeout, string context) {
 			receiveBuffer.Clear();
