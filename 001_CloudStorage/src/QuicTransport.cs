@@ -1,0 +1,136 @@
+using System;
+using System.Collections.Generic;
+using System.Security.Cryptography;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>
+	/// The QUIC transport parameters of one side (RFC 9000, section 18): idle timeout (H, ms), connection data limit
+	/// (f), stream data limit (L), bidirectional and unidirectional stream limits (n, i), ACK delay (O, ms) and the
+	/// initial source connection id (hos); Encode and Decode give their TLS extension form (a peer's L is its limit
+	/// for the streams this side opens, initial_max_stream_data_bidi_remote).
+	/// </summary>
+	internal sealed class TransportParameters {
+		public int H = 30000;
+		public long f = 1048576;
+		public long L = 262144;
+		public int n = 100;
+		public int i = 100;
+		public int O = 25;
+		public byte[] hos = new byte[0];
+
+		/// <summary>The quic_transport_parameters extension value.</summary>
+		public byte[] Encode() {
+			PacketBuffer2 output = new PacketBuffer2();
+			Put(output, 0x01, H);
+			Put(output, 0x04, f);
+			Put(output, 0x05, L);
+			Put(output, 0x06, L);
+			Put(output, 0x07, L);
+			Put(output, 0x08, n);
+			Put(output, 0x09, i);
+			Put(output, 0x0b, O);
+			output.WriteVarInt(0x0f);
+			output.WriteBytesWithLength(hos);
+			return output.l();
+		}
+
+		/// <summary>Reads the peer's quic_transport_parameters extension value.</summary>
+		public static TransportParameters Decode(byte[] data) {
+			TransportParameters result = new TransportParameters();
+			PacketBuffer2 input = new PacketBuffer2(data);
+			while (input.a() > 0) {
+				long id = input.ReadVarInt();
+				int length = (int)input.ReadVarInt();
+				byte[] value = input.fj(length);
+				PacketBuffer2 field = new PacketBuffer2(value);
+				switch (id) {
+					case 0x01: result.H = (int)field.ReadVarInt(); break;
+					case 0x04: result.f = field.ReadVarInt(); break;
+					case 0x06: result.L = field.ReadVarInt(); break;
+					case 0x08: result.n = (int)field.ReadVarInt(); break;
+					case 0x09: result.i = (int)field.ReadVarInt(); break;
+					case 0x0b: result.O = (int)field.ReadVarInt(); break;
+					case 0x0f: result.hos = value; break;
+				}
+			}
+			return result;
+		}
+
+		private static void Put(PacketBuffer2 output, int id, long value) {
+			output.WriteVarInt(id);
+			output.WriteVarInt(PacketBuffer2.GetVarIntLength(value));
+			output.WriteVarInt(value);
+		}
+	}
+
+	/// <summary>The connection ids of a QUIC client: its own (x), the server's (I, first a random one, then the one
+	/// the server chose), the original destination id (H) and the spare ids the server issued.</summary>
+	internal sealed class ConnectionIdSource {
+		private readonly byte[] local = Random(8);
+		private readonly byte[] original = Random(8);
+		private byte[] remote;
+		private readonly SortedDictionary<long, byte[]> spare = new SortedDictionary<long, byte[]>();
+
+		public ConnectionIdSource() { remote = original; }
+
+		public byte[] x() { return local; }
+		public byte[] I() { return remote; }
+		public byte[] H() { return original; }
+		/// <summary>The server's source id (from its Initial or Retry packet) becomes the destination id.</summary>
+		public void U(byte[] id) { if (id != null && id.Length > 0) remote = id; }
+		/// <summary>A NEW_CONNECTION_ID from the server.</summary>
+		public void g(byte[] id, long sequence) { spare[sequence] = id; }
+
+		private static byte[] Random(int length) {
+			byte[] id = new byte[length];
+			using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(id);
+			return id;
+		}
+	}
+
+	/// <summary>CONNECTION_CLOSE (28: a transport error with the frame type that caused it, 29: an application error).</summary>
+	internal sealed class ConnectionError : Frame2 {
+		/// <summary>The error code.</summary>
+		public long J;
+		/// <summary>The reason phrase (UTF-8).</summary>
+		public byte[] C = new byte[0];
+		public long ErrorFrameType;
+
+		public ConnectionError(int type) { frameType = type; }
+		public ConnectionError(int type, long code, string reason, int errorFrameType) {
+			frameType = type;
+			J = code;
+			C = Encoding.UTF8.GetBytes(reason ?? "");
+			ErrorFrameType = errorFrameType;
+		}
+
+		/// <summary>The reason phrase.</summary>
+		public string g() { return Encoding.UTF8.GetString(C); }
+		public override bool IsAckEliciting() { return false; }
+
+		public override void ReadFrom(PacketBuffer2 a) {
+			J = a.ReadVarInt();
+			if (frameType == 28) ErrorFrameType = a.ReadVarInt();
+			long length = a.ReadVarInt();
+			if (length < 0 || length > a.a()) throw new ApiException(-1, "Failed to decode CONNECTION_CLOSE frame.");
+			C = a.fj((int)length);
+		}
+
+		public override void WriteTo(PacketBuffer2 a) {
+			a.q(frameType);
+			a.WriteVarInt(J);
+			if (frameType == 28) a.WriteVarInt(ErrorFrameType);
+			a.WriteBytesWithLength(C);
+		}
+
+		public override string ToString() { return "CONNECTION_CLOSE: (Error: " + J + ", Reason: " + g() + ")"; }
+	}
+
+	/// <summary>HANDSHAKE_DONE (server to client: the handshake is confirmed).</summary>
+	internal sealed class HandshakeDoneFrame : Frame2 {
+		public HandshakeDoneFrame() { frameType = 30; }
+		public override void WriteTo(PacketBuffer2 a) { a.q(30); }
+		public override string ToString() { return "HANDSHAKE_DONE"; }
+	}
+}
