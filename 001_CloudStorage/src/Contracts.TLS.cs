@@ -6,6 +6,7 @@ using System.Threading.Tasks;
 // (ITimeoutSettings and IBlobEvents: the sync family's bases, also used by part S).
 namespace nsoftware.Sys.Internal.Public {
 	/// <summary>An SSPI handle (credentials or security context): two pointer-sized words.</summary>
+	[System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)]
 	internal sealed class SecHandle {
 		public IntPtr dwLower;
 		public IntPtr dwUpper;

@@ -1,0 +1,134 @@
+using System;
+using System.Runtime.InteropServices;
+using FILETIME = System.Runtime.InteropServices.ComTypes.FILETIME;
+using CERT_CONTEXT = nsoftware.Sys.Internal.Public.CERT_CONTEXT;
+using CRYPT_BLOB = nsoftware.Sys.Internal.Public.CRYPT_BLOB;
+
+// CertificateUtils' own Windows layer: the crypt32 functions it calls by short names, declared with their
+// Windows signatures, the SChannel credential structures and the error-text and copy helpers.
+namespace Certificates {
+	internal static unsafe class CertApi {
+		/// <summary>CertNameToStrW.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertNameToStrW", CharSet = CharSet.Unicode)]
+		public static extern int s(int dwCertEncodingType, ref CRYPT_BLOB pName, uint dwStrType, char* psz, int csz);
+		/// <summary>CertAddCertificateContextToStore.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertAddCertificateContextToStore", SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool A(IntPtr hCertStore, CERT_CONTEXT* pCertContext, int dwAddDisposition, CERT_CONTEXT** ppStoreContext);
+		/// <summary>CertAddEncodedCertificateToStore.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertAddEncodedCertificateToStore", SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool j(IntPtr hCertStore, int dwCertEncodingType, byte* pbCertEncoded, int cbCertEncoded, int dwAddDisposition, ref CERT_CONTEXT* ppCertContext);
+		/// <summary>CertStrToNameW.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertStrToNameW", CharSet = CharSet.Unicode, SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool B(int dwCertEncodingType, string pszX500, int dwStrType, IntPtr pvReserved, IntPtr pbEncoded, ref int pcbEncoded, IntPtr ppszError);
+		/// <summary>CertFindCertificateInStore.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertFindCertificateInStore", SetLastError = true)]
+		public static extern CERT_CONTEXT* w(IntPtr hCertStore, int dwCertEncodingType, int dwFindFlags, int dwFindType, IntPtr pvFindPara, CERT_CONTEXT* pPrevCertContext);
+		/// <summary>CertGetCertificateContextProperty.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertGetCertificateContextProperty", SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool q(CERT_CONTEXT* pCertContext, int dwPropId, IntPtr pvData, ref int pcbData);
+		/// <summary>CertGetCertificateContextProperty for CERT_KEY_PROV_INFO_PROP_ID.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertGetCertificateContextProperty", SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool l(CERT_CONTEXT* pCertContext, int dwPropId, CryptKeyProvInfo* pvData, ref int pcbData);
+		/// <summary>CertDeleteCertificateFromStore.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "CertDeleteCertificateFromStore", SetLastError = true)]
+		[return: MarshalAs(UnmanagedType.Bool)]
+		public static extern bool S(CERT_CONTEXT* pCertContext);
+		/// <summary>PFXImportCertStore.</summary>
+		[DllImport("crypt32.dll", EntryPoint = "PFXImportCertStore", CharSet = CharSet.Unicode, SetLastError = true)]
+		public static extern IntPtr r(CRYPT_BLOB* pPFX, string szPassword, uint dwFlags);
+	}
+
+	/// <summary>CRYPT_KEY_PROV_INFO: container (b), provider (w), provider type (da), flags (v).</summary>
+	[StructLayout(LayoutKind.Sequential)]
+	internal unsafe struct CryptKeyProvInfo {
+		public char* b;
+		public char* w;
+		public uint da;
+		public uint v;
+		public uint cProvParam;
+		public IntPtr rgProvParam;
+		public uint dwKeySpec;
+	}
+
+	/// <summary>SCH_CREDENTIALS (SCH_CREDENTIALS_VERSION 5).</summary>
+	[StructLayout(LayoutKind.Sequential)]
+	internal unsafe struct SchannelCredential {
+		public uint M;                                   // dwVersion
+		public uint x;                                   // dwCredFormat
+		public uint t;                                   // cCreds
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** N; // paCred
+		public void* e;                                  // hRootStore
+		public uint p;                                   // cMappers
+		public void* B;                                  // aphMappers
+		public uint I;                                   // dwSessionLifespan
+		public uint v;                                   // dwFlags
+		public uint L;                                   // cTlsParameters
+		public SchannelPolicy* de;                       // pTlsParameters
+	}
+
+	/// <summary>TLS_PARAMETERS.</summary>
+	[StructLayout(LayoutKind.Sequential)]
+	internal unsafe struct SchannelPolicy {
+		public uint M;                                   // cAlpnIds
+		public IntPtr V;                                 // rgstrAlpnIds
+		public uint w;                                   // grbitDisabledProtocols
+		public uint cDisabledCrypto;
+		public void* dd;                                 // pDisabledCrypto
+		public uint P;                                   // dwFlags
+	}
+
+	/// <summary>SCHANNEL_CRED (SCHANNEL_CRED_VERSION 4).</summary>
+	[StructLayout(LayoutKind.Sequential)]
+	internal unsafe struct SchannelCredentialEx {
+		public uint L;                                   // dwVersion
+		public uint K;                                   // cCreds
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** b; // paCred
+		public void* V;                                  // hRootStore
+		public uint n;                                   // cMappers
+		public void* dc;                                 // aphMappers
+		public uint C;                                   // cSupportedAlgs
+		public uint* B;                                  // palgSupportedAlgs
+		public int M;                                    // grbitEnabledProtocols
+		public int x;                                    // dwMinimumCipherStrength
+		public int t;                                    // dwMaximumCipherStrength
+		public uint J;                                   // dwSessionLifespan
+		public uint d;                                   // dwFlags
+		public uint W;                                   // dwCredFormat
+	}
+
+	/// <summary>Text of Windows error codes.</summary>
+	internal static class ErrorText {
+		/// <summary>The system's message for an error code.</summary>
+		public static string A(int code) { return new System.ComponentModel.Win32Exception(code).Message + " (0x" + code.ToString("X8") + ")"; }
+		/// <summary>The calling thread's last Windows error.</summary>
+		public static int y() { return Marshal.GetLastWin32Error(); }
+		/// <summary>The message of the last Windows error.</summary>
+		public static string P() { return A(y()); }
+	}
+
+	/// <summary>Native memory and time helpers.</summary>
+	internal static unsafe class NativeUtil {
+		/// <summary>Copies count bytes from source to target.</summary>
+		public static void b(byte* target, byte* source, int count) { Buffer.MemoryCopy(source, target, count, count); }
+		/// <summary>A FILETIME (UTC) as local time text: {0} day, {1} month abbreviation, {2} year, {3}-{5} time.</summary>
+		public static string d(FILETIME time, string format) {
+			DateTime t = DateTime.FromFileTimeUtc(((long)(uint)time.dwHighDateTime << 32) | (uint)time.dwLowDateTime).ToLocalTime();
+			return string.Format(format, t.Day, System.Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAbbreviatedMonthName(t.Month), t.Year, t.Hour, t.Minute, t.Second);
+		}
+	}
+
+	internal sealed partial class CertificateUtils {
+		/// <summary>The DER encoding of a certificate context.</summary>
+		internal static unsafe byte[] H(nint certContext) {
+			CERT_CONTEXT* context = (CERT_CONTEXT*)(void*)(IntPtr)certContext;
+			byte[] result = new byte[(*context).cbCertEncoded];
+			Marshal.Copy((IntPtr)(*context).pbCertEncoded, result, 0, result.Length);
+			return result;
+		}
+	}
+}
