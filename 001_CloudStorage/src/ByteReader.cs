@@ -11,7 +11,9 @@ namespace CloudStorage {
 		protected int fnu;   // bytes held
 		protected int fnw;   // read position
 
-		public ByteReader() { buf = new byte[64]; }
+		public ByteReader() { buf = new byte[0]; }
+		/// <summary>An empty buffer with room for capacity bytes.</summary>
+		public ByteReader(int capacity) { buf = new byte[capacity]; }
 		public ByteReader(byte[] data) { SetBuffer(data); }
 		/// <summary>Reads a copy of data[offset, offset+count).</summary>
 		public ByteReader(byte[] data, int offset, int count) { SetBuffer(StringUtil2.U(data, offset, count)); }
@@ -43,10 +45,11 @@ namespace CloudStorage {
 		public int GetPosition() { return fnw; }
 		public void W(int position) { fnw = position; }
 		private void Need(int n) { if (n < 0 || fnw + n > fnu) throw new ApiException(-1, "Read past the end of the buffer."); }
-		public int n() { Need(1); return buf[fnw++]; }
+		public byte n() { Need(1); return buf[fnw++]; }
 		public int ReadByte() { return n(); }
-		public int b() { Need(2); int r = buf[fnw] << 8 | buf[fnw + 1]; fnw += 2; return r; }
-		public int ReadUInt16() { return b(); }
+		/// <summary>Reads a 16-bit number (signed, as the protocol code masks it where it matters).</summary>
+		public short b() { Need(2); int r = buf[fnw] << 8 | buf[fnw + 1]; fnw += 2; return (short)r; }
+		public int ReadUInt16() { return b() & 0xFFFF; }
 		public int r() { Need(3); int r = buf[fnw] << 16 | buf[fnw + 1] << 8 | buf[fnw + 2]; fnw += 3; return r; }
 		public int ReadUInt24() { return this.r(); }
 		public int p() { return (int)fs(4); }
@@ -64,7 +67,8 @@ namespace CloudStorage {
 		// ---- write ----
 		private void Grow(int n) {
 			if (fnu + n <= buf.Length) return;
-			byte[] bigger = new byte[Math.Max(fnu + n, buf.Length * 2)];
+			// Grows to exactly what is written, so that I() of a buffer that was only written holds just its bytes.
+			byte[] bigger = new byte[fnu + n];
 			Buffer.BlockCopy(buf, 0, bigger, 0, fnu);
 			buf = bigger;
 		}

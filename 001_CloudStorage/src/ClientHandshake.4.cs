@@ -629,7 +629,7 @@ namespace CloudStorage
               // so it is encrypted as the first block.
               if (!this.Owner.bum.c.J.ff() && this.Owner.bum.uc())
               {
-                this.Padding = Base64Decoder.mm(this.BlockSize);
+                this.Padding = HashFactory.mm(this.BlockSize);
                 this.PlaintextBuffer.M(this.Padding);
                 this.Padding = (byte[]) null;
               }

@@ -143,7 +143,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    var hashAlgorithm = Base64Decoder.I(sigAlgName);
+                    var hashAlgorithm = HashFactory.I(sigAlgName);
                     toVerify = hashAlgorithm.ComputeHash(handshakeData);
                 }
                 cQ("toVerify", toVerify);

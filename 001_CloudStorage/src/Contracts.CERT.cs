@@ -6,10 +6,9 @@ using System.Text;
 
 // Shared contracts of part CERT (issue 17), filled by part CERT (issue 18): the certificate handle of the
 // async family, host-name matching, and ChainValidator's members that the other files call.
-// Still to come with the TLS files that call them (TLSM, TLSW): CertificateHandle C, D, g, GetHandle, l,
-// o, pc, pq, pU, q, S, T(value), va-like key accessors Y/Z; HostNameMatcher's TLS tables and labels
-// (A d e G j k m t V y o ol oo P Z iii, b, v(object)); ChainValidator n, S, E, J, g, eG(text, names) and
-// the key helpers eb, ep, eS, et, f, H, Qa, QC, Qh, QM, QQ, Qy, fkx.
+// Still to come with CertificateManager.cs and SecureChannel.cs (TLSW), which call them: CertificateHandle C, D,
+// g, GetHandle, o, pq, pU, q, S, T(value), Y, Z; ChainValidator E, J, g, eG(text, names) and the key helpers
+// eb, ep, eS, et, f, H, Qa, QC, Qh, QM, QQ, Qy, fkx.
 namespace CloudStorage {
 	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>
 	internal sealed class CertificateHandle {
@@ -97,6 +96,21 @@ namespace CloudStorage {
 		public string vG() { return entry == null ? "" : entry.W(); }
 		/// <summary>The SubjectPublicKeyInfo encoding.</summary>
 		public byte[] pc() { return entry == null || entry.PublicKey() == null ? Constants.j : entry.PublicKey().Encoded; }
+		/// <summary>The chain to send with the certificate: the certificate, then each issuer found in its store or in the extra PEM certificates.</summary>
+		public CertificateHandle[] l(string extraCertificates) {
+			var pool = Entries();
+			foreach (string pem in CertHelper.Qe(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.Qv(pem, "CERTIFICATE")));
+			var chain = new List<CertificateHandle> { this };
+			CertEntry current = entry;
+			for (int depth = 0; depth < 10 && current != null && !StringUtil2.mg(current.SubjectDer(), current.IssuerDer()); depth++) {
+				CertEntry next = null;
+				foreach (CertEntry c in pool) if (c != current && !c.fJ() && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { next = c; break; }
+				if (next == null) break;
+				chain.Add(new CertificateHandle(next));
+				current = next;
+			}
+			return chain.ToArray();
+		}
 		/// <summary>Every certificate of the store (the chain of a PEM or PFX store).</summary>
 		public CertificateHandle[] pm() {
 			if (certStore == null) return new[] { this };
@@ -186,6 +200,81 @@ namespace CloudStorage {
 			return dot > 0 && string.Equals(pattern.Substring(1), host.Substring(dot), StringComparison.OrdinalIgnoreCase);
 		}
 
+		// ---- TLS labels and markers ----
+		private static byte[] L(string text) { return Encoding.ASCII.GetBytes(text); }
+		/// <summary>TLS 1.0-1.2 PRF labels: master secret (o), key expansion (P), export keys (y, e) and IVs (G).</summary>
+		public static byte[] o { get { return L("master secret"); } }
+		public static byte[] P { get { return L("key expansion"); } }
+		public static byte[] y { get { return L("client write key"); } }
+		public static byte[] e { get { return L("server write key"); } }
+		public static byte[] G { get { return L("IV block"); } }
+		/// <summary>TLS 1.3 key schedule labels.</summary>
+		public static byte[] m { get { return L("derived"); } }
+		public static byte[] k { get { return L("c hs traffic"); } }
+		public static byte[] j { get { return L("s hs traffic"); } }
+		public static byte[] d { get { return L("finished"); } }
+		public static byte[] V { get { return L("c ap traffic"); } }
+		public static byte[] t { get { return L("s ap traffic"); } }
+		public static byte[] A { get { return L("exp master"); } }
+		/// <summary>The HKDF label prefix kind ("tls13 ").</summary>
+		public static int iii { get { return 0; } }
+		/// <summary>The downgrade markers of a TLS 1.3 server's random (to 1.2: Z, to 1.1 or below: ol) and the HelloRetryRequest random (oo).</summary>
+		public static byte[] Z { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x01 }; } }
+		public static byte[] ol { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x00 }; } }
+		public static byte[] oo { get { return StringUtil2.Vx("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
+		/// <summary>True for a TLS record content type (change_cipher_spec, alert, handshake, application_data, heartbeat).</summary>
+		public static bool b(byte contentType) { return contentType >= 20 && contentType <= 24; }
+
+		private static readonly string[] GroupNames = { "23:ecdhe_secp256r1", "24:ecdhe_secp384r1", "25:ecdhe_secp521r1", "29:ecdhe_x25519", "30:ecdhe_x448",
+			"256:ffdhe_2048", "257:ffdhe_3072", "258:ffdhe_4096", "259:ffdhe_6144", "260:ffdhe_8192" };
+		private static readonly string[] SchemeNames = { "1025:rsa_pkcs1_sha256", "1281:rsa_pkcs1_sha384", "1537:rsa_pkcs1_sha512", "513:rsa_pkcs1_sha1",
+			"2052:rsa_pss_sha256", "2053:rsa_pss_sha384", "2054:rsa_pss_sha512", "2057:rsa_pss_pss_sha256", "2058:rsa_pss_pss_sha384", "2059:rsa_pss_pss_sha512",
+			"1027:ecdsa_secp256r1_sha256", "1283:ecdsa_secp384r1_sha384", "1539:ecdsa_secp521r1_sha512", "515:ecdsa_sha1", "2055:ed25519", "2056:ed448" };
+		private static int Code(string[] table, string name) {
+			string n = (name ?? "").Trim().ToLowerInvariant();
+			foreach (string entry in table) {
+				string[] kv = entry.Split(':');
+				if (kv[1] == n || kv[1].Substring(kv[1].IndexOf('_') + 1) == n) return int.Parse(kv[0]);
+			}
+			return 0;
+		}
+		private static string Name(string[] table, int code) {
+			foreach (string entry in table) { string[] kv = entry.Split(':'); if (int.Parse(kv[0]) == code) return kv[1]; }
+			return null;
+		}
+		/// <summary>The id of a group name ("ecdhe_secp256r1", "ffdhe_2048"...; 0 when unknown).</summary>
+		public static int a(string groupName) { return Code(GroupNames, groupName); }
+		/// <summary>The code of a signature scheme name ("rsa_pss_sha256", "ecdsa_secp256r1_sha256"...).</summary>
+		public static int D(string schemeName) { return Code(SchemeNames, schemeName); }
+		/// <summary>The name of a group id.</summary>
+		public static string l(int code) { return Name(GroupNames, code) ?? code.ToString(); }
+		/// <summary>The name of a signature scheme (its number when unknown).</summary>
+		public static string q(int code) { return Name(SchemeNames, code) ?? code.ToString(); }
+		/// <summary>The hash of a signature scheme.</summary>
+		public static string v(int scheme) {
+			switch (scheme & 0xFF00) {
+			case 0x0200: return "SHA1";
+			case 0x0500: return "SHA384";
+			case 0x0600: return "SHA512";
+			case 0x0800: return scheme == 0x0805 || scheme == 0x080a ? "SHA384" : scheme == 0x0806 || scheme == 0x080b ? "SHA512" : "SHA256";
+			default: return "SHA256";
+			}
+		}
+		/// <summary>The name of an alert description.</summary>
+		public static string l(int code, bool tls13) {
+			switch (code) {
+			case 0: return "close_notify"; case 10: return "unexpected_message"; case 20: return "bad_record_mac"; case 21: return "decryption_failed";
+			case 22: return "record_overflow"; case 30: return "decompression_failure"; case 40: return "handshake_failure"; case 41: return "no_certificate";
+			case 42: return "bad_certificate"; case 43: return "unsupported_certificate"; case 44: return "certificate_revoked"; case 45: return "certificate_expired";
+			case 46: return "certificate_unknown"; case 47: return "illegal_parameter"; case 48: return "unknown_ca"; case 49: return "access_denied";
+			case 50: return "decode_error"; case 51: return "decrypt_error"; case 70: return "protocol_version"; case 71: return "insufficient_security";
+			case 80: return "internal_error"; case 86: return "inappropriate_fallback"; case 90: return "user_canceled"; case 100: return "no_renegotiation";
+			case 109: return "missing_extension"; case 110: return "unsupported_extension"; case 112: return "unrecognized_name";
+			case 116: return "certificate_required"; case 120: return "no_application_protocol";
+			default: return "unknown alert (" + code + ")";
+			}
+		}
+
 		/// <summary>a followed by b.</summary>
 		public static byte[] C(byte[] a, byte[] b) { return Asn1Node.Concat(a, b); }
 		/// <summary>a, b and c one after another.</summary>
@@ -194,6 +283,9 @@ namespace CloudStorage {
 
 	/// <summary>ChainValidator's members that the other files call and ChainValidator.cs does not hold.</summary>
 	internal sealed partial class ChainValidator {
+		/// <summary>The elliptic-curve or EdDSA key of a certificate (curve code and point, and the private scalar when held).</summary>
+		public static ServerKey S(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
+		public static ServerKey n(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
 		/// <summary>The PEM certificates of a text.</summary>
 		public static string[] SplitCertificates(string text) { return CertHelper.Qe(text); }
 		public static string[] Qw(string text) { return SplitCertificates(text); }

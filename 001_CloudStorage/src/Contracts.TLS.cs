@@ -21,13 +21,19 @@ namespace CloudStorage {
 
 	/// <summary>Revocation checks asked of the chain verification.</summary>
 	internal sealed class VerificationOptions {
+		/// <summary>The checks asked: 1 CRL, 2 CRL required, 4 OCSP, 8 OCSP required.</summary>
+		public int Mode;
+		/// <summary>CRL and OCSP sources configured.</summary>
+		public readonly ObjectList2 CrlSources = new ObjectList2(), OcspSources = new ObjectList2();
 		public VerificationOptions() { }
 		/// <summary>Number of CRL sources configured.</summary>
-		public int CrlCount { get { throw new NotImplementedException(); } } // body: part TLSW (issue 17)
+		public int CrlCount { get { return CrlSources.Count; } }
 		/// <summary>Number of OCSP sources configured.</summary>
-		public int OcspCount { get { throw new NotImplementedException(); } } // body: part TLSW (issue 17)
-		/// <summary>The chain-policy flags for the checks asked.</summary>
-		public int GetCheckFlags() { throw new NotImplementedException(); } // body: part TLSW (issue 17)
+		public int OcspCount { get { return OcspSources.Count; } }
+		/// <summary>The chain-policy flags for the checks asked (CERT_CHAIN_REVOCATION_CHECK_CHAIN when any).</summary>
+		public int GetCheckFlags() { return Mode == 0 ? 0 : 0x20000000; }
+		/// <summary>The revocation checks asked (ChainValidator's options).</summary>
+		public int U() { return Mode; }
 	}
 
 	/// <summary>The record layer above a TLS handshake: receives plaintext, sends records, reports state.</summary>
@@ -46,8 +52,10 @@ namespace CloudStorage {
 
 	/// <summary>Session cache of the managed handshake.</summary>
 	internal interface ISecuritySource {
-		// SessionState D(byte[] data);   (needs SessionState, TLSM)
-		// void n(SessionState session);  (needs SessionState, TLSM)
+		/// <summary>The cached session with an id (null when none).</summary>
+		SessionState D(byte[] sessionId);
+		/// <summary>Keeps a session.</summary>
+		void n(SessionState session);
 	}
 
 	/// <summary>The sync family's root component (its statics are in ByteArrayHelper.cs): the instance

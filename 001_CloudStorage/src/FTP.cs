@@ -110,7 +110,7 @@ namespace CloudStorage {
               }else {
                 if(Owner.bun.uE()) {
                   ToVerify=Owner.bun.r(HandshakeMessages,true);
-                }else {ToVerify=Owner.bun.iip.vm()==1?Owner.bun.q(HandshakeMessages):Base64Decoder.I("SHA1").ComputeHash(HandshakeMessages);}
+                }else {ToVerify=Owner.bun.iip.vm()==1?Owner.bun.q(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
               }
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
               this.Signature=Owner.bun.o(ToVerify);

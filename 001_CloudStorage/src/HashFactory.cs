@@ -10,6 +10,7 @@ namespace CloudStorage {
 		public static HashAlgorithm I(string name) {
 			string n = Plain(name);
 			if (n.StartsWith("HMAC")) return Z(n);
+			if (n == "MD5SHA1") return new Md5Sha1Hash();
 			HashAlgorithm h = HashAlgorithm.Create(n);
 			if (h == null) throw new ApiException(2, "Unsupported hash algorithm: " + name);
 			return h;

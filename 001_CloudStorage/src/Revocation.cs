@@ -104,15 +104,13 @@ namespace CloudStorage {
 		public void J(bool value) { strict = value; }
 		public void p(ObjectList2 roots) { foreach (CertificateHandle h in roots) if (h.Entry() != null) trusted.Add(h.Entry()); }
 
-		/// <summary>0: trusted; 1: no trusted root; 2: a signature does not verify; 3: the usage is not allowed; 4: an issuer is no CA.</summary>
-		public int v(CertificateHandle chain, string usage, int flags) {
-			CertEntry current = chain.Entry();
-			if (current == null) return 1;
-			if (!string.IsNullOrEmpty(usage)) {
-				string eku = CertHelper.tQ(Extension(current, "2.5.29.37"));
-				if (eku.Length > 0 && eku.IndexOf(usage, StringComparison.Ordinal) < 0) return 3;
-			}
-			var pool = new List<CertEntry>(chain.Entries());
+		/// <summary>The subject names (DER) of the trusted roots, as a CertificateRequest lists them.</summary>
+		public ObjectList2 x() {
+			var names = new ObjectList2();
+			foreach (CertEntry r in Roots()) names.Add(r.SubjectDer());
+			return names;
+		}
+		private List<CertEntry> Roots() {
 			var roots = new List<CertEntry>(trusted);
 			try {
 				foreach (StoreLocation loc in new[] { StoreLocation.CurrentUser, StoreLocation.LocalMachine }) {
@@ -122,6 +120,19 @@ namespace CloudStorage {
 					store.Close();
 				}
 			} catch (Exception) { }
+			return roots;
+		}
+
+		/// <summary>0: trusted; 1: no trusted root; 2: a signature does not verify; 3: the usage is not allowed; 4: an issuer is no CA.</summary>
+		public int v(CertificateHandle chain, string usage, int flags) {
+			CertEntry current = chain.Entry();
+			if (current == null) return 1;
+			if (!string.IsNullOrEmpty(usage)) {
+				string eku = CertHelper.tQ(Extension(current, "2.5.29.37"));
+				if (eku.Length > 0 && eku.IndexOf(usage, StringComparison.Ordinal) < 0) return 3;
+			}
+			var pool = new List<CertEntry>(chain.Entries());
+			var roots = Roots();
 			for (int depth = 0; depth < 16; depth++) {
 				foreach (CertEntry r in roots) if (StringUtil2.mg(r.q(), current.q())) return 0;
 				CertEntry issuer = null;

@@ -1,0 +1,291 @@
+using System;
+using System.Numerics;
+using System.Security.Cryptography;
+using System.Text;
+
+namespace CloudStorage {
+	/// <summary>The cipher state of one direction of a TLS connection: its suite (J), keys, sequence number and compression.</summary>
+	internal sealed class ConnectionContext2 {
+		public CipherSuiteNames J;
+		public byte[] Key = Constants.j, Iv = Constants.j, MacKey = Constants.j, StaticIv = Constants.j;
+		private readonly bool encrypting;
+		private long sequence;
+		private bool active;
+		private int compression;
+		private bool protection = true;
+
+		public ConnectionContext2(bool encrypting) { this.encrypting = encrypting; }
+		/// <summary>Takes the suite of a code (a fresh, unkeyed cipher).</summary>
+		public void v(int code) {
+			J = CipherSuiteNames.ForCode(code, encrypting);
+			if (J == null) throw new ApiException(276, "Unsupported cipher suite: " + CipherSuiteNames.K(code));
+			active = false;
+		}
+		public void H(CipherSuiteNames suite) { v(suite.fW()); }
+		/// <summary>Sets the compression method.</summary>
+		public void S(int method) { compression = method; }
+		/// <summary>The sequence number of the next record.</summary>
+		public long S() { return sequence++; }
+		public int g() { return compression; }
+		/// <summary>Whether records are protected once the keys are active.</summary>
+		public void g(bool value) { protection = value; }
+		/// <summary>The AEAD implicit (TLS 1.2) or static (TLS 1.3) IV.</summary>
+		public byte[] W() { return StaticIv; }
+		/// <summary>Keys the suite and starts counting records from 0.</summary>
+		public void v() {
+			if (J == null) throw new ApiException(276, "No cipher suite was negotiated.");
+			J.Init(Key, Iv, MacKey, StaticIv);
+			sequence = 0;
+			active = protection;
+		}
+		public bool Active() { return active && J != null; }
+		public ConnectionContext2 Copy() {
+			var c = new ConnectionContext2(encrypting) { Key = Key, Iv = Iv, MacKey = MacKey, StaticIv = StaticIv, compression = compression, protection = protection };
+			if (J != null) c.v(J.fW());
+			return c;
+		}
+	}
+
+	/// <summary>The parameters a TLS handshake shares with its messages: versions, randoms, session id, the two
+	/// directions' cipher states, the key exchange and the finished labels.</summary>
+	internal class CryptoUtils {
+		/// <summary>The negotiated version.</summary>
+		public short iij;
+		/// <summary>The server random.</summary>
+		public byte[] iim;
+		/// <summary>The session id.</summary>
+		public byte[] J;
+		/// <summary>The read (iir) and write (c) cipher states.</summary>
+		public ConnectionContext2 iir = new ConnectionContext2(false), c = new ConnectionContext2(true);
+		/// <summary>True once a HelloRetryRequest was sent or received.</summary>
+		public bool iiw;
+		/// <summary>The key exchange.</summary>
+		public HandshakeHashContext j;
+		/// <summary>True on the client side.</summary>
+		public bool M;
+
+		/// <summary>True for a TLS 1.3 version number (0x0304 or a draft 0x7Fxx).</summary>
+		public static bool a(short version) { return version == 772 || (version & 0xFF00) == 0x7F00; }
+		/// <summary>A number's bytes without leading zeros.</summary>
+		public static byte[] F(byte[] value) {
+			if (value == null) return Constants.j;
+			int i = 0;
+			while (i < value.Length - 1 && value[i] == 0) i++;
+			byte[] r = new byte[value.Length - i];
+			Array.Copy(value, i, r, 0, r.Length);
+			return r;
+		}
+		/// <summary>A temporary 512-bit RSA key (RSA export key exchange).</summary>
+		public static RSAParameters Vu() { using (var rsa = new RSACryptoServiceProvider(512)) return rsa.ExportParameters(true); }
+
+		/// <summary>The Finished label of our side (ours) or of the peer.</summary>
+		public byte[] l(bool ours) {
+			bool client = ours == M;
+			if (iij == 768) return client ? new byte[] { 0x43, 0x4C, 0x4E, 0x54 } : new byte[] { 0x53, 0x52, 0x56, 0x52 };
+			return Encoding.ASCII.GetBytes(client ? "client finished" : "server finished");
+		}
+	}
+
+	/// <summary>The security context of a TLS connection: secrets, keys by side, certificates, signature and key
+	/// transport operations, the PRF and the transcript hash.</summary>
+	internal sealed class TlsContext : CryptoUtils {
+		/// <summary>The client random, the offered version, the master secret, the PSK and the exporter secret.</summary>
+		public byte[] C;
+		public short iik;
+		public byte[] iil, d, iis;
+		/// <summary>The peer's and our certificate.</summary>
+		public CertificateHandle iin, iip;
+		/// <summary>TLS 1.3 client (O, iit) and server (f, W) application traffic keys and IVs.</summary>
+		public byte[] O, iit, f, W;
+		/// <summary>The HelloRetryRequest cookie and the group it asked for.</summary>
+		public byte[] A;
+		public int iix;
+		/// <summary>The PRF hash selector (1 SHA-256, 2 SHA-384), the peer's and our signature scheme, the certificate request context.</summary>
+		public int iio, iiu, Q;
+		public byte[] iiv;
+		/// <summary>True when the peer asked for our certificate.</summary>
+		public bool x;
+		private RSAParameters? tempRsa;
+
+		public TlsContext() { }
+
+		// ---- version tests ----
+		/// <summary>SSL 3.0; TLS (1.0 and later, not 1.3); TLS 1.1+ (explicit IVs); TLS 1.2; TLS 1.3.</summary>
+		public bool uQ() { return iij == 768; }
+		public bool uX() { return iij >= 769 && !uE(); }
+		public bool uc() { return iij >= 770 && !uE(); }
+		public bool ut() { return iij == 771; }
+		public bool uE() { return a(iij); }
+		/// <summary>True while records are encrypted when written (uz) and read (Vk).</summary>
+		public bool uz() { return c.Active(); }
+		public bool Vk() { return iir.Active(); }
+		/// <summary>True when an RSA export key exchange needs a temporary key.</summary>
+		public bool Vd() { return iir.J != null && iir.J.fx(); }
+
+		/// <summary>Copies another context's state into this one.</summary>
+		public void D(TlsContext other) {
+			if (other == this) return;
+			iij = other.iij; iik = other.iik; iim = other.iim; C = other.C; J = other.J; iir = other.iir; c = other.c; iiw = other.iiw; j = other.j; M = other.M;
+			iil = other.iil; d = other.d; iis = other.iis; iin = other.iin; iip = other.iip; O = other.O; iit = other.iit; f = other.f; W = other.W;
+			A = other.A; iix = other.iix; iio = other.iio; iiu = other.iiu; Q = other.Q; iiv = other.iiv; x = other.x; tempRsa = other.tempRsa;
+		}
+		/// <summary>Settles what follows from the suite: the PRF hash selector.</summary>
+		public void Vy() {
+			CipherSuiteNames suite = iir.J ?? c.J;
+			iio = suite == null ? 0 : suite.fk() == "SHA384" ? 2 : suite.fk() == "SHA256" ? 1 : 0;
+		}
+
+		// ---- keys by side ----
+		private ConnectionContext2 Side(bool client) { return client == M ? c : iir; }
+		/// <summary>The client's write key and IV.</summary>
+		public void U(byte[] key, byte[] iv) { Side(true).Key = key; Side(true).Iv = iv; }
+		/// <summary>The server's write key and IV.</summary>
+		public void b(byte[] key, byte[] iv) { Side(false).Key = key; Side(false).Iv = iv; }
+		/// <summary>The client's and server's MAC keys (TLS 1.3: the finished keys).</summary>
+		public void T(byte[] clientMac, byte[] serverMac) { Side(true).MacKey = clientMac; Side(false).MacKey = serverMac; }
+		/// <summary>The client's and server's AEAD implicit or static IVs.</summary>
+		public void l(byte[] clientIv, byte[] serverIv) { Side(true).StaticIv = clientIv; Side(false).StaticIv = serverIv; }
+		/// <summary>The suite keyed for one side's finished key (TLS 1.3 Finished).</summary>
+		public CipherSuiteNames p(bool ours) {
+			ConnectionContext2 side = ours ? c : iir;
+			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.fW(), false);
+			s.Init(Constants.j, Constants.j, side.MacKey, Constants.j);
+			return s;
+		}
+
+		// ---- PRF and hashes ----
+		private string PrfHash() { CipherSuiteNames s = iir.J ?? c.J; return s == null ? "" : s.fk(); }
+		/// <summary>The PRF over secret and a seed that holds the label.</summary>
+		public byte[] AA(byte[] secret, byte[] seed, int length) { return Prf(secret, seed, length, PrfHash()); }
+		/// <summary>PRF(secret, label, seed) of length bytes.</summary>
+		public byte[] S(byte[] secret, byte[] label, byte[] seed, int length) { return Prf(secret, Asn1Node.Concat(label, seed), length, PrfHash()); }
+		/// <summary>The 12-byte Finished verify data: PRF(master secret, label, handshake hash) with the suite's PRF hash.</summary>
+		public byte[] S(byte[] secret, byte[] label, byte[] digest, string hash) { return Prf(secret, Asn1Node.Concat(label, digest), 12, hash); }
+		private byte[] Prf(byte[] secret, byte[] seed, int length, string hash) {
+			if (string.IsNullOrEmpty(hash) && (ut() || uE())) hash = "SHA256";
+			if (uQ()) {
+				var ms = new System.IO.MemoryStream();
+				for (int i = 0; ms.Length < length; i++) {
+					byte[] salt = new byte[i + 1];
+					for (int k = 0; k <= i; k++) salt[k] = (byte)('A' + i);
+					byte[] inner = HashFactory.I("SHA1").ComputeHash(Asn1Node.Concat(salt, secret, seed));
+					byte[] outer = HashFactory.I("MD5").ComputeHash(Asn1Node.Concat(secret, inner));
+					ms.Write(outer, 0, outer.Length);
+				}
+				return Take(ms.ToArray(), length);
+			}
+			if (!string.IsNullOrEmpty(hash)) return PHash(hash, secret, seed, length);
+			int half = (secret.Length + 1) / 2;
+			byte[] s1 = new byte[half], s2 = new byte[half];
+			Array.Copy(secret, 0, s1, 0, half);
+			Array.Copy(secret, secret.Length - half, s2, 0, half);
+			byte[] md5 = PHash("MD5", s1, seed, length), sha = PHash("SHA1", s2, seed, length);
+			for (int i = 0; i < length; i++) md5[i] ^= sha[i];
+			return md5;
+		}
+		private static byte[] PHash(string hash, byte[] secret, byte[] seed, int length) {
+			var ms = new System.IO.MemoryStream();
+			byte[] a = seed;
+			while (ms.Length < length) {
+				a = HashFactory.HMAC(hash, secret, a);
+				byte[] block = HashFactory.HMAC(hash, secret, Asn1Node.Concat(a, seed));
+				ms.Write(block, 0, block.Length);
+			}
+			return Take(ms.ToArray(), length);
+		}
+		private static byte[] Take(byte[] data, int length) { byte[] r = new byte[length]; Array.Copy(data, r, length); return r; }
+		/// <summary>The transcript hash: the suite's hash (TLS 1.2, 1.3), else MD5 and SHA-1 side by side.</summary>
+		public byte[] q(byte[] messages) {
+			CipherSuiteNames s = iir.J ?? c.J;
+			if (s != null && (uE() || ut()) && s.fj().Length > 0) return HashFactory.I(uE() ? s.fj() : (s.fk().Length > 0 ? s.fk() : "SHA256")).ComputeHash(messages);
+			return HashFactory.I("MD5SHA1").ComputeHash(messages);
+		}
+		/// <summary>The TLS 1.3 CertificateVerify content over the transcript: ours (signing) or the peer's.</summary>
+		public byte[] r(byte[] messages, bool ours) {
+			bool client = ours == M;
+			byte[] spaces = new byte[64];
+			for (int i = 0; i < 64; i++) spaces[i] = 0x20;
+			return Asn1Node.Concat(spaces, Encoding.ASCII.GetBytes(client ? "TLS 1.3, client CertificateVerify" : "TLS 1.3, server CertificateVerify"), new byte[1], q(messages));
+		}
+
+		// ---- signatures ----
+		private static string SchemeHash(int scheme) { return HostNameMatcher.v(scheme); }
+		private static bool IsPss(int scheme) { return (scheme >= 0x0804 && scheme <= 0x0806) || (scheme >= 0x0809 && scheme <= 0x080b); }
+		/// <summary>Verifies the peer's CertificateVerify: TLS 1.3 content with the scheme iiu, else a hash (or MD5+SHA-1).</summary>
+		public bool Ay(byte[] data, byte[] signature, string hashName) {
+			if (uE()) {
+				string hash = SchemeHash(iiu);
+				return VerifyWith(iin, HashFactory.I(hash).ComputeHash(data), signature, hash, IsPss(iiu));
+			}
+			return VerifyWith(iin, data, signature, hashName, false);
+		}
+		/// <summary>Verifies the peer's key exchange signature over a hash.</summary>
+		public bool o(byte[] digest, byte[] signature, string hashName, bool pss) { return VerifyWith(iin, digest, signature, hashName, pss); }
+		/// <summary>Signs with our key: TLS 1.3 content with our scheme Q, else a hash (MD5+SHA-1 for RSA before TLS 1.2).</summary>
+		public byte[] o(byte[] data) {
+			PrivateKeyInfo key = iip == null || iip.Entry() == null ? null : iip.Entry().PrivateKey;
+			if (key == null) throw new ApiException(271, "The certificate has no private key.");
+			string hash; bool pss = false;
+			if (uE()) { hash = SchemeHash(Q); pss = IsPss(Q); data = HashFactory.I(hash).ComputeHash(data); }
+			else hash = data.Length == 36 ? "MD5SHA1" : data.Length == 20 ? "SHA1" : data.Length == 48 ? "SHA384" : data.Length == 64 ? "SHA512" : "SHA256";
+			if (key.Rsa.HasValue) return pss ? RsaMath.SignPss(key.Rsa.Value, data, hash) : RsaMath.SignPkcs1(key.Rsa.Value, data, hash);
+			if (key.S()) {
+				EcPublicKey pub = (EcPublicKey)iip.Entry().PublicKey();
+				return EcCurve.ForOid(pub.wB()).Sign(data, EcScalar(key));
+			}
+			throw new ApiException(271, "Unsupported private key algorithm for signing.");
+		}
+		private static bool VerifyWith(CertificateHandle cert, byte[] hash, byte[] signature, string hashName, bool pss) {
+			PublicKeyInfo key = cert == null || cert.Entry() == null ? null : cert.Entry().PublicKey();
+			RsaPublicKey rsa = key as RsaPublicKey;
+			if (rsa != null) return pss ? RsaMath.VerifyPss(rsa.Parameters(), hash, hashName, signature) : RsaMath.VerifyPkcs1(rsa.Parameters(), hash, hashName, signature);
+			EcPublicKey ec = key as EcPublicKey;
+			if (ec != null) {
+				EcCurve curve = EcCurve.ForOid(ec.wB());
+				return curve.Verify(hash, signature, new[] { TlsMath.Num(ec.wN().C()), TlsMath.Num(ec.wN().l()) });
+			}
+			throw new ApiException(276, "Unsupported public key algorithm in the peer's certificate.");
+		}
+		/// <summary>The private scalar of an EC key (PKCS#8 wrapping an ECPrivateKey).</summary>
+		public static BigInteger EcScalar(PrivateKeyInfo key) {
+			Asn1Node ecKey = new Asn1Node(new Asn1Node(key.Pkcs8).Xd(2).n(0));
+			return TlsMath.Num(ecKey.Xd(1).n(0));
+		}
+
+		// ---- RSA key transport ----
+		/// <summary>A temporary RSA key (RSA export key exchange).</summary>
+		public void v(RSAParameters key) { tempRsa = key; }
+		/// <summary>Encrypts the pre-master secret with the server's key into a ClientKeyExchange (with its length in TLS).</summary>
+		public void v(byte[] preMasterSecret, ByteReader message) {
+			RSAParameters key;
+			if (tempRsa.HasValue) key = tempRsa.Value;
+			else {
+				RsaPublicKey rsa = iin == null || iin.Entry() == null ? null : iin.Entry().PublicKey() as RsaPublicKey;
+				if (rsa == null) throw new ApiException(276, "The server certificate has no RSA key.");
+				key = rsa.Parameters();
+			}
+			byte[] encrypted = RsaMath.Encrypt(key, preMasterSecret);
+			if (uX()) message.D(encrypted.Length);
+			message.M(encrypted);
+		}
+		/// <summary>Decrypts an encrypted pre-master secret with our key (48 random bytes when it does not decrypt).</summary>
+		public byte[] U(byte[] encrypted) {
+			RSAParameters? key = tempRsa;
+			if (!key.HasValue && iip != null && iip.Entry() != null && iip.Entry().PrivateKey != null) key = iip.Entry().PrivateKey.Rsa;
+			if (!key.HasValue) throw new ApiException(271, "The certificate has no RSA private key.");
+			byte[] plain = RsaMath.Decrypt(key.Value, encrypted);
+			return plain.Length == 48 ? plain : HashFactory.mm(48);
+		}
+
+		/// <summary>The strength of the key exchange in bits.</summary>
+		public int VA() {
+			if (j != null) return j.Bits();
+			PublicKeyInfo key = iin == null || iin.Entry() == null ? null : iin.Entry().PublicKey();
+			return key == null ? 0 : key.KeyBits();
+		}
+		/// <summary>The session of this context, to resume.</summary>
+		public SessionState VG() {
+			return new SessionTicket { Id = J, MasterSecret = iil, Version = iij, Suite = iir.J == null ? 0 : iir.J.fW() };
+		}
+	}
+}

@@ -1,0 +1,97 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading;
+using System.Threading.Tasks;
+using CloudStorage;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // The managed TLS client (ClientHandshake) against a local openssl s_server (TLS 1.2, self-signed certificate).
+  public class TlsHandshakeTests {
+    // The record layer the client writes to and delivers to: a socket and the data read back.
+    sealed class SocketSink : IDataSink {
+      readonly NetworkStream stream;
+      public readonly MemoryStream Received = new MemoryStream();
+      public readonly TaskCompletionSource<bool> Handshake = new TaskCompletionSource<bool>();
+      public SocketSink(NetworkStream stream) { this.stream = stream; }
+      public Task<int> DeliverDataAsync(byte[] buffer, int offset, int count) { lock (Received) Received.Write(buffer, offset, count); return Task.FromResult(count); }
+      public Task WriteSSLRecord(byte[] data, int offset, int length, int recordType, int plainLength) { return stream.WriteAsync(data, offset, length); }
+      public Task d(byte[] data, int offset, int length, int recordType, int plainLength) { return stream.WriteAsync(data, offset, length); }
+      public void FireDataSent(byte[] data) { }
+      public Task GP() { return Task.FromResult(true); }
+      public void OnHandshakeCompleted() { Handshake.TrySetResult(true); }
+      public readonly System.Collections.Generic.List<string> Errors = new System.Collections.Generic.List<string>();
+      public void ReportError(ApiException error) { Errors.Add(error.Message); }
+      public void yf(ApiException error) { Errors.Add(error.Message); }
+      public void SetEndOfStream(bool value) { }
+      public void ym(bool value) { }
+      public string Text() { lock (Received) return Encoding.ASCII.GetString(Received.ToArray()); }
+      public TcpClient Connection;
+    }
+
+    static async Task<SocketSink> Connect(int port, string trusted) {
+      var tcp = new TcpClient();
+      await tcp.ConnectAsync(IPAddress.Loopback, port);
+      var sink = new SocketSink(tcp.GetStream()) { Connection = tcp };
+      var client = new ClientHandshake(true, 30);
+      client.SetServerName("127.0.0.1");
+      client.bvm = trusted;
+      await client.AttachListenerAsync(sink);
+      _ = Task.Run(async () => {
+        byte[] buffer = new byte[16384];
+        try {
+          int n;
+          while ((n = await tcp.GetStream().ReadAsync(buffer, 0, buffer.Length)) > 0) await client.SendDataAsync(buffer, 0, n);
+        } catch (Exception error) { sink.Handshake.TrySetException(error); }
+      });
+      await Task.WhenAny(sink.Handshake.Task, Task.Delay(20000));
+      if (sink.Handshake.Task.IsCompleted && !sink.Handshake.Task.IsFaulted) {
+        await client.WriteRecordAsync(Encoding.ASCII.GetBytes("hello tls\n"), 0, 10, 2);
+        for (int i = 0; i < 100 && !sink.Text().Contains("\n"); i++) await Task.Delay(100);
+      }
+      return sink;
+    }
+
+    [Fact]
+    public async Task HandshakeWithOpensslServer() {
+      string dir = Path.Combine(Path.GetTempPath(), "c18tls-" + Guid.NewGuid().ToString("N"));
+      CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost,IP:127.0.0.1");
+      var listener = new TcpListener(IPAddress.Loopback, 0);
+      listener.Start();
+      int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+      listener.Stop();
+      var server = Process.Start(new ProcessStartInfo("openssl", "s_server -accept 127.0.0.1:" + port + " -cert cert.pem -key key.pem -tls1_2 -cipher ECDHE-RSA-AES128-GCM-SHA256 -rev -quiet") {
+        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true });
+      try {
+        server.OutputDataReceived += (s, e) => { };
+        server.ErrorDataReceived += (s, e) => { };
+        server.BeginOutputReadLine();
+        server.BeginErrorReadLine();
+        for (int i = 0; i < 50; i++) { try { using (var probe = new TcpClient()) { probe.Connect(IPAddress.Loopback, port); break; } } catch (SocketException) { Thread.Sleep(100); } }
+
+        // Trusted certificate: the handshake completes, a line goes out and the server's reply comes back.
+        SocketSink trusted = await Connect(port, File.ReadAllText(Path.Combine(dir, "cert.pem")));
+        Assert.True(trusted.Handshake.Task.Status == TaskStatus.RanToCompletion, trusted.Handshake.Task.Exception?.ToString());
+        Assert.Equal("slt olleh\n", trusted.Text());
+        trusted.Connection.Close();
+
+        // Certificate not trusted: the client ends the handshake with its own error.
+        SocketSink untrusted = await Connect(port, "");
+        Assert.True(untrusted.Handshake.Task.IsFaulted);
+        var error = Assert.IsType<ApiException>(untrusted.Handshake.Task.Exception.InnerException);
+        Assert.Equal(280, error.U());
+        Assert.Equal("Server certificate validation failed. Connection aborted.", error.Message);
+        Assert.Contains(untrusted.Errors, m => m.Contains("800B0109") && m.Contains("not trusted"));
+        untrusted.Connection.Close();
+      } finally {
+        if (!server.HasExited) server.Kill();
+        server.WaitForExit(5000);
+        Directory.Delete(dir, true);
+      }
+    }
+  }
+}
