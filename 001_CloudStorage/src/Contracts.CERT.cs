@@ -6,8 +6,8 @@ using System.Text;
 
 // Shared contracts of part CERT (issue 17), filled by part CERT (issue 18): the certificate handle of the
 // async family, host-name matching, and ChainValidator's members that the other files call.
-// Still to come with CertificateManager.cs and SecureChannel.cs (TLSW), which call them: CertificateHandle C, D,
-// g, GetHandle, o, pq, pU, q, S, T(value), Y, Z; ChainValidator E, J, g, eG(text, names) and the key helpers
+// Still to come with CertificateManager.cs (TLSW), which calls them: CertificateHandle C, D,
+// g, o, pq, pU, q, S, T(value), Y, Z; ChainValidator E, J, g, eG(text, names) and the key helpers
 // eb, ep, eS, et, f, H, Qa, QC, Qh, QM, QQ, Qy, fkx.
 namespace CloudStorage {
 	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>
@@ -46,6 +46,13 @@ namespace CloudStorage {
 
 		/// <summary>The store type.</summary>
 		public int e() { return storeType; }
+		/// <summary>A Windows certificate context of the certificate (for SChannel; Windows only).</summary>
+		public IntPtr GetHandle() {
+			byte[] der = pj();
+			IntPtr context = nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, der, der.Length);
+			if (context == IntPtr.Zero) throw new ApiException(271, "Cannot create a certificate context: " + nsoftware.Sys.Internal.Public.NSSystem.FormatLastError());
+			return context;
+		}
 		/// <summary>The store content (or file name).</summary>
 		public byte[] F() { return store; }
 		/// <summary>The store password.</summary>

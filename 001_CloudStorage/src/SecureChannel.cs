@@ -5,7 +5,7 @@ namespace CloudStorage {
 	using System.Net.Sockets;
 	using nsoftware.Sys.Internal.Public;
 
-	internal sealed class SecureChannel : IConnectionSettings, HandshakeBase {
+	internal sealed partial class SecureChannel : IConnectionSettings, HandshakeBase {
 		private const uint REQUEST_FLAGS = 0xC11C;
 		private const uint ASC_REQ_MUTUAL_AUTH = 0x2;
 		private const uint ISC_RET_EXTENDED_ERROR = 0x4000;

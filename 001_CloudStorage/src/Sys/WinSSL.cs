@@ -5,7 +5,7 @@ using System.Runtime.InteropServices;
 // SChannel code calls, declared with their Windows signatures. They exist only on Windows; nothing here
 // stands in for them elsewhere.
 namespace nsoftware.Sys.Internal.Public {
-	internal static unsafe class WinSSL {
+	internal static unsafe partial class WinSSL {
 		[DllImport("crypt32.dll", SetLastError = true)]
 		public static extern IntPtr CertCreateCertificateContext(int dwCertEncodingType, byte[] pbCertEncoded, int cbCertEncoded);
 		[DllImport("crypt32.dll", SetLastError = true)]
