@@ -146,6 +146,14 @@ namespace CloudStorage {
 			foreach (string one in Qe(pem)) chain.Add(new Certificate2(9, one, "", "*"));
 		}
 
+		/// <summary>Verifies a certificate and its chain (PEM certificates) as ChainValidator.Verify does.</summary>
+		public static uint n(Certificate2 certificate, ObjectList chain, string trusted, string usage, int flags, string expectedHost, string allowedAlgorithms, string[] messages, string[] errors, int options) {
+			var handle = new CertificateHandle(certificate.GetRawBytes());
+			var list = new ObjectList2();
+			foreach (object item in chain) list.Add(item is Certificate2 ? StringUtil2.VY(StringUtil2.b(((Certificate2)item).GetRawBytes(), "CERTIFICATE")) : item);
+			return ChainValidator.Verify(handle, list, trusted, usage, flags, expectedHost, allowedAlgorithms, messages, errors, options);
+		}
+
 		/// <summary>The certificate's key as .NET key XML (with the private part when asked and held).</summary>
 		public static string F(Certificate2 certificate, bool includePrivate) {
 			if (includePrivate) {

@@ -20,7 +20,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Revocation checks asked of the chain verification.</summary>
-	internal sealed class VerificationOptions {
+	internal class VerificationOptions {
 		/// <summary>The checks asked: 1 CRL, 2 CRL required, 4 OCSP, 8 OCSP required.</summary>
 		public int Mode;
 		/// <summary>CRL and OCSP sources configured.</summary>

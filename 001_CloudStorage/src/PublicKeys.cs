@@ -184,20 +184,30 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>Writes SSH wire data: length-prefixed strings and numbers.</summary>
+	/// <summary>SSH and TLS wire data: written as length-prefixed strings and numbers (fG, fv), or read back in
+	/// network order (C loads, n/D/I read 1, 2 and 3 bytes, fj reads bytes, o is the position).</summary>
 	internal sealed class SshWriter {
 		private readonly MemoryStream buffer = new MemoryStream();
+		private byte[] input = Constants.j;
+		private int position;
 		/// <summary>Writes a string.</summary>
 		public void fG(string text) { fv(Encoding.UTF8.GetBytes(text ?? "")); }
 		/// <summary>Writes a byte string.</summary>
-		public void fv(byte[] data) { fj(data.Length); buffer.Write(data, 0, data.Length); }
-		/// <summary>Writes a 32-bit number.</summary>
-		public void fj(int value) { buffer.WriteByte((byte)(value >> 24)); buffer.WriteByte((byte)(value >> 16)); buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
-		/// <summary>Writes raw bytes.</summary>
-		public void C(byte[] data) { buffer.Write(data, 0, data.Length); }
+		public void fv(byte[] data) { WriteUInt32(data.Length); buffer.Write(data, 0, data.Length); }
+		private void WriteUInt32(int value) { buffer.WriteByte((byte)(value >> 24)); buffer.WriteByte((byte)(value >> 16)); buffer.WriteByte((byte)(value >> 8)); buffer.WriteByte((byte)value); }
 		/// <summary>The length written.</summary>
 		public int S() { return (int)buffer.Length; }
 		/// <summary>The bytes written.</summary>
 		public byte[] K() { return buffer.ToArray(); }
+
+		/// <summary>Loads data to read.</summary>
+		public void C(byte[] data) { input = data ?? Constants.j; position = 0; }
+		private void Need(int count) { if (count < 0 || position + count > input.Length) throw new ApiException(-1, "Read past the end of the data."); }
+		public int n() { Need(1); return input[position++]; }
+		public int D() { Need(2); int r = input[position] << 8 | input[position + 1]; position += 2; return r; }
+		public int I() { Need(3); int r = input[position] << 16 | input[position + 1] << 8 | input[position + 2]; position += 3; return r; }
+		public byte[] fj(int count) { Need(count); byte[] r = new byte[count]; Array.Copy(input, position, r, 0, count); position += count; return r; }
+		/// <summary>The read position.</summary>
+		public int o() { return position; }
 	}
 }

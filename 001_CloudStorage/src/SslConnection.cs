@@ -5,7 +5,7 @@ using System.Collections;
 using nsoftware.Sys.Internal.Public;
 
 namespace CloudStorage {
-    internal sealed class SslConnection : ITimeoutSettings, ISslConnection {
+    internal sealed partial class SslConnection : ITimeoutSettings, ISslConnection {
         public static bool use_win7 = false;
         public static bool is_win8_or_later = false;
 

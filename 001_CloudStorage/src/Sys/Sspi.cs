@@ -29,7 +29,7 @@ namespace nsoftware.Sys.Internal.Public {
 	/// <summary>SecPkgContext_ConnectionInfo.</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal struct SecPkgContext_ConnectionInfo {
-		public int dwProtocol, aiCipher, dwCipherStrength, aiHash, dwHashStrength, aiExch, dwExchStrength;
+		public uint dwProtocol, aiCipher, dwCipherStrength, aiHash, dwHashStrength, aiExch, dwExchStrength;
 	}
 
 	/// <summary>CERT_CHAIN_POLICY_STATUS.</summary>
@@ -87,8 +87,8 @@ namespace nsoftware.Sys.Internal.Public {
 		public static extern int ApplyControlTokenNative([In] SecHandle phContext, SecBufferDesc* pInput);
 		[DllImport("secur32.dll", EntryPoint = "DeleteSecurityContext")]
 		private static extern int DeleteSecurityContextNative([In] SecHandle phContext);
-		/// <summary>Deletes a security context.</summary>
-		public static void DeleteSecurityContext(SecHandle context) { DeleteSecurityContextNative(context); }
+		/// <summary>Deletes a security context (called directly or through Invoke).</summary>
+		public static readonly Action<SecHandle> DeleteSecurityContext = context => DeleteSecurityContextNative(context);
 		[DllImport("crypt32.dll", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
 		public static extern bool CertGetCertificateChain(IntPtr hChainEngine, IntPtr pCertContext, IntPtr pTime, IntPtr hAdditionalStore, ref CERT_CHAIN_PARA pChainPara, int dwFlags, IntPtr pvReserved, out IntPtr ppChainContext);
@@ -117,14 +117,14 @@ namespace nsoftware.Sys.Internal.Public {
 
 		/// <summary>One client step without peer input (the ClientHello, or the output after a control token),
 		/// with an optional input buffer of the given type (18: ALPN protocols).</summary>
-		public static int InitalizeSecurityContext(SecHandle credential, string target, uint requested, ref uint attributes, ref ulong timeStamp, ref SecHandle context, byte[] input, int inputType, ref SecBuffer output) {
+		public static int InitalizeSecurityContext(SecHandle credential, string target, uint requested, ref uint attributes, ref ulong timeStamp, ref SecHandle context, byte[] input, uint inputType, ref SecBuffer output) {
 			SecBuffer outToken = new SecBuffer { BufferType = SECBUFFER_TOKEN };
 			SecBufferDesc outDesc = new SecBufferDesc { cBuffers = 1, pBuffers = (IntPtr)(&outToken) };
 			bool isNew = context == null;
 			SecHandle newContext = isNew ? new SecHandle() : context;
 			int ret;
 			fixed (byte* inBytes = input) {
-				SecBuffer inBuffer = new SecBuffer { BufferType = inputType, cbBuffer = input == null ? 0 : input.Length, pvBuffer = (IntPtr)inBytes };
+				SecBuffer inBuffer = new SecBuffer { BufferType = (int)inputType, cbBuffer = input == null ? 0 : input.Length, pvBuffer = (IntPtr)inBytes };
 				SecBufferDesc inDesc = new SecBufferDesc { cBuffers = 1, pBuffers = (IntPtr)(&inBuffer) };
 				ret = WinSSL.InitializeSecurityContextW(credential, isNew ? null : context, target, requested, 0, 0, input == null ? null : &inDesc, 0, newContext, &outDesc, out attributes, out timeStamp);
 			}
