@@ -333,12 +333,19 @@ namespace CloudStorage {
 		/// <summary>An extendedKeyUsage value from comma-separated OIDs.</summary>
 		public static byte[] Qe(string text) { return CertHelper.tX(text); }
 
-		/// <summary>True when a public key verifies a signature (RSA PKCS#1 v1.5) over data.</summary>
+		/// <summary>True when a public key verifies a signature (RSA PKCS#1 v1.5 or ECDSA) over data.</summary>
 		public static bool VerifySignature(byte[] data, string signatureOid, byte[] signature, PublicKeyInfo key) {
 			string hash = CertEntry.HashOf(signatureOid);
-			RsaPublicKey rsa = key as RsaPublicKey;
-			if (rsa == null || hash.Length == 0 || hash == "SHA224") return false;
-			try { return rsa.Verify(data, signature, hash); } catch (CryptographicException) { return false; }
+			if (hash.Length == 0 || hash == "SHA224") return false;
+			try {
+				RsaPublicKey rsa = key as RsaPublicKey;
+				if (rsa != null) return rsa.Verify(data, signature, hash);
+				EcPublicKey ec = key as EcPublicKey;
+				if (ec != null) return EcCurve.ForOid(ec.wB()).Verify(HashFactory.I(hash).ComputeHash(data), signature, new[] { TlsMath.Num(ec.wN().C()), TlsMath.Num(ec.wN().l()) });
+			} catch (CryptographicException) {
+			} catch (ApiException) {
+			}
+			return false;
 		}
 	}
 }
