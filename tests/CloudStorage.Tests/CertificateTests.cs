@@ -47,6 +47,8 @@ namespace CloudStorage.Tests {
         // DER bytes through the async family's CertificateHandle: the same certificate and thumbprint.
         var der = new CertificateHandle(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
         Assert.Equal(pem.GetSubjectName(), der.po());
+        Assert.Equal(pem.GetIssuerName(), der.ph());
+        Assert.Equal(pem.GetNotAfter(), der.NotAfter());
         Assert.Equal(sha1, der.vN());
         Assert.Equal(pem.GetSerialHex(), der.vc());
 
