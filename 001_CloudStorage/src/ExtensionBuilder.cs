@@ -1,0 +1,66 @@
+using System.Collections.Generic;
+using System.IO;
+
+namespace CloudStorage {
+	/// <summary>DER writer and reader of nested ASN.1 elements: the certificate request's extensions
+	/// (CertificateManager) and the SPNEGO tokens of the HTTP stack (HttpRequestSender).
+	/// Writing: cI opens an element with a tag, eJ/eC a SEQUENCE; eU/eB close the innermost one;
+	/// cU writes an OBJECT IDENTIFIER, cj an OCTET STRING, cM another builder's elements; eL closes
+	/// what is still open and gives the encoding. Reading: the ctor takes an encoding, er parses it,
+	/// ct gives a child, S the integer value, C the whole encoding and U a reader over the content.</summary>
+	internal sealed class ExtensionBuilder {
+		private readonly byte[] data;
+		private Asn1Node node;
+		private readonly MemoryStream output = new MemoryStream();
+		private readonly Stack<KeyValuePair<int, MemoryStream>> open = new Stack<KeyValuePair<int, MemoryStream>>();
+
+		public ExtensionBuilder() { }
+		public ExtensionBuilder(byte[] encoded) { data = encoded ?? Constants.j; }
+		private ExtensionBuilder(Asn1Node parsed) { node = parsed; data = parsed.C; }
+
+		// ---- writing ----
+		private MemoryStream Current() { return open.Count > 0 ? open.Peek().Value : output; }
+		private void Write(byte[] encoded) { Current().Write(encoded, 0, encoded.Length); }
+		/// <summary>Opens an element with the tag (0x60, 0xA0, ...).</summary>
+		public void cI(int tag) { open.Push(new KeyValuePair<int, MemoryStream>(tag, new MemoryStream())); }
+		/// <summary>Opens a SEQUENCE.</summary>
+		public void eJ() { cI(0x30); }
+		/// <summary>Opens the SEQUENCE of an entry.</summary>
+		public void eC() { cI(0x30); }
+		/// <summary>Closes the innermost open element.</summary>
+		public void eB() {
+			if (open.Count == 0) throw new ApiException(280, "No open ASN.1 element to close.");
+			KeyValuePair<int, MemoryStream> element = open.Pop();
+			Write(Asn1Node.Encode(element.Key, element.Value.ToArray()));
+		}
+		/// <summary>Closes the innermost SEQUENCE.</summary>
+		public void eU() { eB(); }
+		/// <summary>Writes an OBJECT IDENTIFIER.</summary>
+		public void cU(string oid) { Write(Asn1Node.Oid(oid)); }
+		/// <summary>Writes an OCTET STRING.</summary>
+		public void cj(byte[] value) { Write(Asn1Node.Encode(4, value ?? Constants.j)); }
+		/// <summary>Writes the elements of another builder.</summary>
+		public void cM(ExtensionBuilder other) { Write(other.eL()); }
+		/// <summary>Closes the elements still open and gives the encoding.</summary>
+		public byte[] eL() {
+			while (open.Count > 0) eB();
+			return output.ToArray();
+		}
+
+		// ---- reading ----
+		private Asn1Node Node() {
+			if (node == null) er();
+			return node;
+		}
+		/// <summary>Parses the encoding given to the ctor.</summary>
+		public void er() { node = new Asn1Node(data); }
+		/// <summary>The child element at index.</summary>
+		public ExtensionBuilder ct(int index) { return new ExtensionBuilder(Node().Xd(index)); }
+		/// <summary>The value of an INTEGER or ENUMERATED element.</summary>
+		public int S() { return (int)Node().Int(); }
+		/// <summary>The whole encoding of the element (tag, length and content).</summary>
+		public byte[] C() { return Node().C; }
+		/// <summary>A reader over the element's content (the DER wrapped in an OCTET STRING); er parses it.</summary>
+		public ExtensionBuilder U() { return new ExtensionBuilder(Node().n(0)); }
+	}
+}
