@@ -1,6 +1,6 @@
 namespace CloudStorage
 {
-	internal sealed class CertExtension : CloneableBase
+	internal class CertExtension : CloneableBase
 	{
 		private string name = "";
 		private byte[] value = new byte[0];

@@ -126,6 +126,22 @@ namespace CloudStorage {
 			return collection.Export(X509ContentType.Pfx, exportPassword);
 		}
 
+		/// <summary>The system store named by the store data ("MY", "ROOT", "CA", "TRUST") in the user's (0) or machine's (1) location.</summary>
+		protected X509Store SystemStore() {
+			string name = StringUtil2.VY(storeData).Trim().ToUpperInvariant();
+			StoreName storeName = name == "ROOT" ? StoreName.Root : name == "CA" ? StoreName.CertificateAuthority : name == "TRUST" ? StoreName.TrustedPublisher : StoreName.My;
+			return new X509Store(storeName, storeType == 1 ? StoreLocation.LocalMachine : StoreLocation.CurrentUser);
+		}
+		/// <summary>Loads the certificates of the system store.</summary>
+		protected void LoadSystemStore() {
+			var store = SystemStore();
+			store.Open(OpenFlags.ReadOnly);
+			var pem = new StringBuilder();
+			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.VY(StringUtil2.b(cert.RawData, "CERTIFICATE")));
+			store.Close();
+			container.M(StringUtil2.GetBytes(pem.ToString()), "");
+		}
+
 		/// <summary>An RSAPrivateKey (PKCS#1) encoding.</summary>
 		public static byte[] PrivateKeyDer(RSAParameters p) {
 			Func<byte[], byte[]> i = v => Asn1Node.Encode(2, new KeyNumber(v).C().Length == 0 ? new byte[1] : new KeyNumber(v).C());
@@ -134,33 +150,42 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Certificates from files or blobs (PEM, DER, PFX), the store the platform's own store stands beside.</summary>
-	internal sealed class FileCertStore : ICertStore {
+	internal sealed class FileCertStore : CertificateStoreHandler {
 		private bool persistKey = true;
 		/// <summary>Whether a PFX key is kept after the store is closed.</summary>
 		public void J(bool value) { persistKey = value; }
 		public bool PersistKey() { return persistKey; }
-	}
-
-	/// <summary>Certificates of the user's or machine's system store (store types 0, 1), named by the store data ("MY", "ROOT"...).</summary>
-	internal sealed class MemoryCertStore : ICertStore {
 		protected override void Load() {
-			string name = StringUtil2.VY(storeData).Trim().ToUpperInvariant();
-			StoreName storeName = name == "ROOT" ? StoreName.Root : name == "CA" ? StoreName.CertificateAuthority : name == "TRUST" ? StoreName.TrustedPublisher : StoreName.My;
-			var store = new X509Store(storeName, storeType == 1 ? StoreLocation.LocalMachine : StoreLocation.CurrentUser);
-			store.Open(OpenFlags.ReadOnly);
-			var pem = new StringBuilder();
-			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.VY(StringUtil2.b(cert.RawData, "CERTIFICATE")));
-			store.Close();
-			container.M(StringUtil2.GetBytes(pem.ToString()), "");
+			if (storeType == 0 || storeType == 1) LoadSystemStore(); else base.Load();
+		}
+		/// <summary>Adds certificate data (PFX with its key, PEM or DER) to the system store, else to the store's file.</summary>
+		public override void j(byte[] certData, string dataPassword, string subject) {
+			if (storeType != 0 && storeType != 1) { base.j(certData, dataPassword, subject); return; }
+			var added = new CertificateContainer();
+			added.p(certData, dataPassword);
+			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
+			CertEntry entry = added.Selected();
+			X509Certificate2 cert = entry.PrivateKey != null && entry.PrivateKey.Rsa.HasValue
+				? new X509Certificate2(ChainValidator.Pfx(entry.q(), entry.PrivateKey, ""), "", X509KeyStorageFlags.PersistKeySet | X509KeyStorageFlags.Exportable)
+				: new X509Certificate2(entry.q());
+			var store = SystemStore();
+			store.Open(OpenFlags.ReadWrite);
+			try { store.Add(cert); } finally { store.Close(); }
+			Entries().Add(entry);
 		}
 	}
 
+	/// <summary>Certificates of the user's or machine's system store (store types 0, 1), named by the store data ("MY", "ROOT"...).</summary>
+	internal sealed class MemoryCertStore : CertificateStoreHandler {
+		protected override void Load() { LoadSystemStore(); }
+	}
+
 	/// <summary>Certificates of PEM, DER and public-key files and blobs (store types 6 and above).</summary>
-	internal sealed class NativeCertStore : ICertStore {
+	internal class NativeCertStore : CertificateStoreHandler {
 	}
 
 	/// <summary>Certificates with keys of PFX files and blobs (store types 2, 3).</summary>
-	internal sealed class SmartCardStore : ICertStore {
+	internal class SmartCardStore : CertificateStoreHandler {
 		private readonly bool loadAnyKey;
 		public SmartCardStore(bool loadAnyKey) { this.loadAnyKey = loadAnyKey; }
 		protected override void Load() {
@@ -170,7 +195,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Certificates of PKCS#7 (P7B) files and blobs (store types 11, 12).</summary>
-	internal sealed class StoreHelper : ICertStore {
+	internal class StoreHelper : CertificateStoreHandler {
 		protected override void Load() {
 			byte[] data = storeData;
 			string text = StringUtil2.VY(data).Trim();

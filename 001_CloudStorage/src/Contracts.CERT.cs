@@ -6,9 +6,6 @@ using System.Text;
 
 // Shared contracts of part CERT (issue 17), filled by part CERT (issue 18): the certificate handle of the
 // async family, host-name matching, and ChainValidator's members that the other files call.
-// Still to come with CertificateManager.cs (TLSW), which calls them: CertificateHandle C, D,
-// g, o, pq, pU, q, S, T(value), Y, Z; ChainValidator E, J, g, eG(text, names) and the key helpers
-// eb, ep, eS, et, f, H, Qa, QC, Qh, QM, QQ, Qy, fkx.
 namespace CloudStorage {
 	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>
 	internal sealed class CertificateHandle {
@@ -18,6 +15,11 @@ namespace CloudStorage {
 		private string subject = "";
 		private ICertStore certStore;
 		private CertEntry entry;
+
+		private string options = "";
+		private bool writable;
+		private ObjectList2 extensions;
+		private Hashtable attributes;
 
 		public CertificateHandle() { }
 		/// <summary>Loads the certificate of a subject from a store (type, content or file name, password).</summary>
@@ -29,11 +31,14 @@ namespace CloudStorage {
 			if (storeType == 0 || storeType == 1) certStore = new MemoryCertStore();
 			else if (storeType == 11 || storeType == 12) certStore = new StoreHelper();
 			else if (storeType == 2 || storeType == 3) certStore = new SmartCardStore(false);
+			else if (storeType == 20) { LoadPkcs11(); return; }
 			else certStore = new NativeCertStore();
 			certStore.Aj(storeType, this.store, this.password);
 			entry = certStore.yy(this.subject, null);
 			if (entry == null) throw new ApiException(271, "Certificate not found: " + this.subject);
 		}
+		/// <summary>Loads a certificate as the 4-argument form, with options ("UseInternalSecurityAPI=True"): the managed store is used either way.</summary>
+		public CertificateHandle(int storeType, object store, object password, string subject, string options) : this(storeType, store, password, subject) { this.options = options ?? ""; }
 		/// <summary>A certificate from its PEM or base64 text.</summary>
 		public CertificateHandle(string encoded) : this(7, encoded, "", "*") { }
 		/// <summary>A certificate from its DER (or PEM) bytes.</summary>
@@ -154,14 +159,89 @@ namespace CloudStorage {
 			}
 			return list;
 		}
-		/// <summary>The certificate's attributes (subject, issuer, dates, key).</summary>
+		/// <summary>The certificate's attributes (subject, issuer, dates, key), kept with the handle (the JWK attributes are set on them).</summary>
 		public Hashtable U() {
-			var h = new Hashtable();
+			if (attributes != null) return attributes;
+			var h = attributes = new Hashtable();
 			if (entry == null) return h;
 			h["Subject"] = entry.U(); h["Issuer"] = entry.T(); h["SerialNumber"] = entry.H();
 			h["NotBefore"] = entry.D(); h["NotAfter"] = entry.r(); h["KeyAlgorithm"] = entry.W();
 			return h;
 		}
+		/// <summary>Store type 20: the store data is a PKCS#11 library's path, the password the token's PIN.</summary>
+		private void LoadPkcs11() {
+			var provider = new Pkcs11Provider(null, null);
+			try {
+				string path = StringUtil2.Vm(store).Trim();
+				provider.N(path, password);
+				ObjectList2 certs = provider.e();
+				for (int i = 0; i < certs.C() && entry == null; i++) {
+					CertificateHandle c = (CertificateHandle)certs.C(i);
+					if (subject == "*" || subject.Length == 0 || string.Equals(c.po(), subject, StringComparison.OrdinalIgnoreCase)) entry = c.entry;
+				}
+				if (entry == null) throw new ApiException(271, "Certificate not found: " + subject);
+				U()["PKCS11_DLL_PATH"] = path;
+				U()["PKCS11_SLOT_ID"] = (int)provider.SlotId();
+			} finally { provider.W(); }
+		}
+
+		// ---- CertificateManager's names ----
+		/// <summary>The friendly name.</summary>
+		public string pU() { return entry == null ? "" : entry.FriendlyName(); }
+		/// <summary>The private key, or null.</summary>
+		public PrivateKeyInfo q() { return entry == null ? null : entry.PrivateKey; }
+		/// <summary>The certificate (with its key) as a container, to export.</summary>
+		public CertificateContainer Z() {
+			if (entry == null) throw new ApiException(272, "No certificate loaded.");
+			return new CertificateContainer(entry, storeType);
+		}
+		/// <summary>The store the certificate was loaded from.</summary>
+		public CertificateStoreHandler D() {
+			CertificateStoreHandler s = certStore as CertificateStoreHandler;
+			if (s != null) return s;
+			s = new NativeCertStore();
+			s.G(9, pj(), "");
+			return s;
+		}
+		/// <summary>Closes the certificate's store.</summary>
+		public void l() { if (certStore != null) certStore.wj(); }
+		/// <summary>A Windows certificate context (Windows only).</summary>
+		public IntPtr vi() { return GetHandle(); }
+		/// <summary>Whether the extensions may be edited (o) and switching it (C).</summary>
+		public bool o() { return writable; }
+		public void C(bool value) { writable = value; }
+		/// <summary>The certificate's extensions as CustomExtension entries (edits apply to them).</summary>
+		public ObjectList2 pq() {
+			if (extensions == null) {
+				extensions = new ObjectList2();
+				if (entry != null) foreach (CertExtension e in entry.e()) extensions.Add(new CustomExtension(e.GetName(), e.GetValue(), e.IsCritical()));
+			}
+			return extensions;
+		}
+		/// <summary>The value of an extension, or null.</summary>
+		public byte[] S(string oid) {
+			foreach (CustomExtension e in pq()) if (e.W() == oid) return e.l();
+			return null;
+		}
+		private void SetExtension(string oid, byte[] value) {
+			if (!writable) throw new ApiException(202, "The certificate cannot be modified.");
+			ObjectList2 list = pq();
+			for (int i = 0; i < list.C(); i++)
+				if (((CustomExtension)list.C(i)).W() == oid) {
+					if (value == null) list.a(i); else ((CustomExtension)list.C(i)).v(value);
+					return;
+				}
+			if (value != null) list.Add(new CustomExtension(oid, value, oid == "2.5.29.15"));
+		}
+		/// <summary>Sets the key usage flags (0 removes the extension).</summary>
+		public void g(int flags) { SetExtension("2.5.29.15", flags == 0 ? null : ChainValidator.KeyUsageValue(flags)); }
+		/// <summary>Sets the key usage by names ("digitalSignature, keyEncipherment").</summary>
+		public void T(string usage) { g(ChainValidator.UsageFlags(usage)); }
+		/// <summary>Sets the subject alternative names ("" removes them).</summary>
+		public void Y(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).b()); }
+		/// <summary>Sets the extended key usage OIDs ("" removes it).</summary>
+		public void o(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
+
 		private byte[] Extension(string oid) {
 			if (entry != null) foreach (CertExtension e in entry.e()) if (e.GetName() == oid) return e.GetValue();
 			return Constants.j;
@@ -320,8 +400,10 @@ namespace CloudStorage {
 			}
 			return false;
 		}
+		/// <summary>An extendedKeyUsage value as comma-separated OIDs.</summary>
+		public static string Qv(byte[] data) { return CertHelper.tQ(data); }
 		/// <summary>DER data as PEM text of a certificate.</summary>
-		public static string Qv(byte[] data) { return StringUtil2.VY(StringUtil2.b(data, "CERTIFICATE")); }
+		public static string CertificatePem(byte[] data) { return StringUtil2.VY(StringUtil2.b(data, "CERTIFICATE")); }
 		/// <summary>The DER data of a PEM block with a label.</summary>
 		public static byte[] Qv(string text, string label) {
 			string begin = "-----BEGIN " + label + "-----", end = "-----END " + label + "-----";

@@ -29,7 +29,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The major version of the operating system.</summary>
-	internal static class PlatformInfo {
+	internal static partial class PlatformInfo {
 		public static int GetMajorVersion() { return System.Environment.OSVersion.Version.Major; }
 	}
 

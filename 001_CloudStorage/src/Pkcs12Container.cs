@@ -11,9 +11,10 @@ namespace CloudStorage {
 		public RSAParameters? Rsa;
 		public byte[] Pkcs8 = Constants.j;
 		public string Algorithm = "";
-		private string password = "";
-		/// <summary>Sets the password the key is protected with.</summary>
-		public void D(string value) { password = value ?? ""; }
+		private string name = "";
+		/// <summary>Sets the key's name (its key container).</summary>
+		public void D(string value) { name = value ?? ""; }
+		public string Name() { return name; }
 		/// <summary>True for an elliptic-curve key.</summary>
 		public bool S() { return Algorithm == "1.2.840.10045.2.1"; }
 		/// <summary>True for an EdDSA key.</summary>

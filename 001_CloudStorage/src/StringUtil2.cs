@@ -103,6 +103,8 @@ namespace CloudStorage {
 		public static byte[] Vu(string text) { return TextFormat.RawBytes(text); }
 		public static string GetRawString(byte[] data) { return data == null ? "" : TextFormat.Raw(data, 0, data.Length); }
 		public static string Vm(byte[] data) { return GetRawString(data); }
+		/// <summary>A name as listed (store names of the registry): the text without surrounding blanks.</summary>
+		public static string Vr(string text) { return (text ?? "").Trim(); }
 		public static string Y(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static string S(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static string mH(byte[] data, int count) { return TextFormat.Raw(data, 0, count); }
@@ -124,6 +126,8 @@ namespace CloudStorage {
 		public static string W(long value, int byteCount, bool upper) { return value.ToString((upper ? "X" : "x") + byteCount * 2); }
 		public static string o(byte[] data) { return data == null ? "" : Convert.ToBase64String(data); }
 		public static byte[] Base64Encode(byte[] data) { return Encoding.ASCII.GetBytes(o(data)); }
+		/// <summary>Base64 (as ASCII bytes) of data.</summary>
+		public static byte[] Y(byte[] data) { return Base64Encode(data); }
 		/// <summary>Base64 (as ASCII bytes), broken into 64-char lines when lineBreaks.</summary>
 		public static byte[] g(byte[] data, bool lineBreaks) {
 			return Encoding.ASCII.GetBytes(Convert.ToBase64String(data ?? new byte[0], lineBreaks ? Base64FormattingOptions.InsertLineBreaks : Base64FormattingOptions.None));

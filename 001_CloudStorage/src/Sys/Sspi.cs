@@ -258,7 +258,7 @@ namespace nsoftware.Sys.Internal.Public {
 	}
 
 	/// <summary>Walks a CERT_CHAIN_CONTEXT: its simple chains and their elements' certificate contexts.</summary>
-	internal static unsafe class CertMgrLib {
+	internal static unsafe partial class CertMgrLib {
 		/// <summary>Builds the chain of a certificate with the default engine and its own store as extra certificates.</summary>
 		public static IntPtr GetChainContext(IntPtr certContext, int flags) {
 			var para = new CERT_CHAIN_PARA { cbSize = Marshal.SizeOf(typeof(CERT_CHAIN_PARA)) };
@@ -306,5 +306,21 @@ namespace nsoftware.Sys.Internal.Public {
 		public static byte[] GetDEREncoded(IntPtr certContext) { return Certificates.CertificateUtils.H(certContext); }
 		public static string GetSubject(IntPtr certContext) { return Certificates.CertificateUtils.GetSubjectName(certContext); }
 		public static string GetIssuer(IntPtr certContext) { return Certificates.CertificateUtils.GetIssuerName(certContext); }
+		// CNG key storage (CertificateManager's key containers).
+		/// <summary>True when CNG (Windows) holds a key of that name; no system without CNG does.</summary>
+		public static bool CngKeyExists(string keyName) { return Environment.OSVersion.Platform == PlatformID.Win32NT && Certificates.CertificateUtils.KeyExists(keyName); }
+		public static void CngImportKey(string keyName, byte[] pkcs8, uint flags, int keyUsage) { Certificates.CertificateUtils.ImportKeyToStorage(keyName, pkcs8, pkcs8.Length, flags, keyUsage); }
+		public static byte[] CngExportKey(string keyName) { return Certificates.CertificateUtils.ExportKey(keyName); }
+		public static void CngDeleteKey(string keyName, uint flags) { Certificates.CertificateUtils.DeleteKey(keyName, flags); }
+		public static IntPtr CngOpenStorageProvider() { return Certificates.CertificateUtils.OpenStorageProvider(); }
+		public static bool CngEnumKeys(IntPtr provider, ref IntPtr enumState, uint flags, ref string keyName, ref string algorithm, ref int keyLength, ref int keyUsage) {
+			nint state = enumState;
+			bool more = Certificates.CertificateUtils.EnumerateKeys(provider, ref state, flags, ref keyName, ref algorithm, ref keyLength, ref keyUsage);
+			enumState = state;
+			return more;
+		}
+		public static void CngCloseStorageProvider(IntPtr provider) { Certificates.CertificateUtils.FreeKeyHandle(provider); }
+		/// <summary>The algorithm name of an OID.</summary>
+		public static string TransAlg(string oid) { return oid == null ? "" : Certificates.CertificateUtils.OidToAlgorithmName(oid); }
 	}
 }

@@ -1,0 +1,422 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Runtime.InteropServices;
+using System.Security.Cryptography.X509Certificates;
+using System.Text;
+using nsoftware.Sys.Internal.Public;
+
+// The types CertificateManager works with (issue 18): its event listener, extensions and request attributes,
+// the certificate container it parses and imports, and its stores (the managed ones of CertStores.cs under the
+// names it calls, and the Windows system store through CryptoAPI, Windows only).
+namespace CloudStorage {
+	/// <summary>The events of a certificate manager's owner.</summary>
+	internal interface CertificateEventListener {
+		void FireCertChain(byte[] certEncoded, string subject, string issuer, string serialNumber, int trustStatus, int trustInfo);
+		void FireCertList(byte[] certEncoded, string subject, string issuer, string serialNumber, bool hasPrivateKey);
+		void FireKeyList(string keyContainer, int keyType, string algorithm, int keyLength);
+		void FireError(int errorCode, string description);
+		void FireStoreList(string certStore);
+		void FireLog(int level, string message, string logType);
+	}
+
+	/// <summary>A certificate extension to add (OID W, value l, critical p) under the names CertificateManager calls.</summary>
+	internal sealed class CustomExtension : CertExtension {
+		public CustomExtension() { }
+		public CustomExtension(string oid, byte[] value, bool critical) : base(oid, value, critical) { }
+		public string W() { return GetName(); }
+		public void M(string oid) { SetName(oid); }
+		public byte[] l() { return GetValue(); }
+		public void v(byte[] value) { SetValue(value); }
+		public bool p() { return IsCritical(); }
+		public void D(bool critical) { SetCritical(critical); }
+	}
+
+	/// <summary>An encoded extension value (b).</summary>
+	internal sealed class CertificateExtension {
+		private readonly byte[] value;
+		public CertificateExtension(byte[] value) { this.value = value; }
+		public byte[] b() { return value; }
+	}
+
+	/// <summary>The keyUsage BIT STRING of its bytes j (low byte first).</summary>
+	internal sealed class DerEncoder {
+		public byte[] j = Constants.j;
+		public byte[] b() { return new KeyUsageBitString { g = j }.p(); }
+	}
+
+	/// <summary>One value set of a request attribute (D sets its encoded value).</summary>
+	internal sealed class CsrAttributeSet {
+		private byte[] value = Constants.j;
+		public void D(byte[] encoded) { value = encoded ?? Constants.j; }
+		public byte[] b() { return value; }
+	}
+
+	/// <summary>An attribute of a certificate request: type R.U (OID) and values isv (a SET).</summary>
+	internal sealed class CsrRequestAttribute {
+		internal sealed class AttributeType { public string U = ""; }
+		internal sealed class AttributeValues {
+			private readonly List<CsrAttributeSet> values = new List<CsrAttributeSet>();
+			public void v(CsrAttributeSet value) { values.Add(value); }
+			public byte[] b() {
+				var parts = new List<byte[]>();
+				foreach (CsrAttributeSet s in values) parts.Add(s.b());
+				return Asn1Node.Encode(0x31, Asn1Node.Concat(parts.ToArray()));
+			}
+		}
+		public readonly AttributeType R = new AttributeType();
+		public readonly AttributeValues isv = new AttributeValues();
+		/// <summary>The encoded attribute.</summary>
+		public byte[] b() { return Asn1Node.Sequence(Asn1Node.Oid(R.U), isv.b()); }
+	}
+
+	/// <summary>A signed certificate request (b: its DER).</summary>
+	internal sealed class CertificateSubject {
+		private readonly byte[] der;
+		public CertificateSubject(byte[] der) { this.der = der; }
+		public byte[] b() { return der; }
+	}
+
+	/// <summary>A certificate found in a store: subject T, encoding U.</summary>
+	internal sealed class CertificateChainEntry {
+		private readonly CertEntry entry;
+		public CertificateChainEntry(CertEntry entry) { this.entry = entry; }
+		public string T() { return entry.U(); }
+		public byte[] U() { return entry.q(); }
+	}
+
+	/// <summary>Parsed certificate data (PFX, PEM, DER, P7B) with its keys, and a list of named keys.</summary>
+	internal sealed class CertificateContainer {
+		private readonly Pkcs12Container container = new Pkcs12Container();
+		private readonly List<PrivateKeyInfo> keys = new List<PrivateKeyInfo>();
+		private byte[] data = Constants.j;
+		private int type;
+
+		/// <summary>A container over a store's certificate (the one of the entry).</summary>
+		public CertificateContainer() { }
+		internal CertificateContainer(CertEntry entry, int storeType) {
+			data = entry.q();
+			container.M(StringUtil2.Vf(ChainValidator.CertificatePem(entry.q())), "");
+			container.S("*");
+			if (container.Selected() != null) container.Selected().PrivateKey = entry.PrivateKey;
+			type = storeType;
+		}
+
+		/// <summary>Parses data (PFX with its password, PEM, DER or base64, P7B).</summary>
+		public void p(byte[] value, string password) {
+			data = value ?? Constants.j;
+			string text = Encoding.ASCII.GetString(data);
+			if (text.IndexOf("-----BEGIN PKCS7-----", StringComparison.Ordinal) >= 0) {
+				var p7 = new Pkcs7CertStore();
+				p7.G(12, data, "");
+				var pem = new StringBuilder();
+				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.q()));
+				container.M(StringUtil2.Vf(pem.ToString()), "");
+				type = 12;
+			} else {
+				container.M(data, password);
+				type = container.D();
+			}
+			container.S("*");
+			container.kR();
+		}
+		/// <summary>Selects the certificate of a subject ("*": the first).</summary>
+		public void T(string subject) {
+			container.S(subject);
+			if (container.Selected() == null) throw new ApiException(271, "Certificate not found: " + subject);
+			container.kR();
+		}
+		internal CertEntry Selected() { return container.Selected(); }
+		/// <summary>A description of the content (for the log).</summary>
+		public string fs() {
+			var sb = new StringBuilder("Certificate data: " + ChainValidator.QC(type) + ", " + container.Entries().Count + " certificate(s)");
+			foreach (CertEntry e in container.Entries()) if (!e.fJ()) sb.Append("\r\n\t").Append(e.U()).Append(e.PrivateKey != null ? " (with private key)" : "");
+			return sb.ToString();
+		}
+		/// <summary>The store type of the data (PFX 3, PEM with key 7, certificate 9, P7B 12; files 2, 6, 8, 11).</summary>
+		public int W() {
+			if (type == 6 || type == 7) return Selected() != null && Selected().PrivateKey != null ? type : type + 2;
+			return type;
+		}
+		/// <summary>True for PFX data.</summary>
+		public bool Y() { return type == 2 || type == 3; }
+		/// <summary>True for PEM data with a private key.</summary>
+		public bool M() { return !Y() && Selected() != null && Selected().PrivateKey != null; }
+		/// <summary>True for a certificate without a key.</summary>
+		public bool n() { return !Y() && !M() && Selected() != null; }
+		/// <summary>The data as given (the PFX).</summary>
+		public byte[] v() { return data; }
+		/// <summary>The data as given (PFX or PEM with the key).</summary>
+		public byte[] T() { return data; }
+		/// <summary>The selected certificate's encoding.</summary>
+		public byte[] I() { return Selected() == null ? Constants.j : Selected().q(); }
+
+		// ---- named keys ----
+		/// <summary>The key of a name, or null.</summary>
+		public PrivateKeyInfo S(string name) { return keys.Find(k => k.Name() == name); }
+		/// <summary>Removes the keys of a name.</summary>
+		public void I(string name) { keys.RemoveAll(k => k.Name() == name); }
+		public void b(PrivateKeyInfo key) { keys.Add(key); }
+		public bool fE() { return keys.Count > 0; }
+		/// <summary>The key created last.</summary>
+		public PrivateKeyInfo fI() { return keys[keys.Count - 1]; }
+		public void fT() { keys.Clear(); }
+	}
+
+	/// <summary>A certificate store as CertificateManager opens (G), searches (A), lists (Q), imports into (y, j) and
+	/// closes (AP) it; the managed stores of CertStores.cs derive from it.</summary>
+	internal abstract class CertificateStoreHandler : ICertStore {
+		public virtual void G(int type, byte[] content, string storePassword) { Aj(type, content, storePassword); }
+		public virtual void AP() { wj(); }
+		/// <summary>The certificate of a subject (or of the encoded certificate), or null.</summary>
+		public virtual CertificateChainEntry A(string subject, byte[] certData) {
+			CertEntry e = yy(subject, certData);
+			return e == null || e.fJ() ? null : new CertificateChainEntry(e);
+		}
+		/// <summary>Signs a certificate request with the store's own API; managed stores have none (the caller signs it itself).</summary>
+		public virtual string A(byte[] request, int serial, int validityOffset, int validityDays, string signatureAlgorithm) {
+			throw new ApiException(702, "The store does not sign certificate requests.");
+		}
+		/// <summary>Lists the store's certificates to the manager.</summary>
+		public virtual void Q(CertificateManager manager) {
+			foreach (CertEntry e in Entries())
+				if (!e.fJ()) manager.WriteCertListEntry(e.q(), e.U(), e.T(), e.H(), e.PrivateKey != null);
+		}
+		/// <summary>The store as PFX data.</summary>
+		public virtual byte[] X(string exportPassword) { return wO(exportPassword); }
+		/// <summary>Imports a signed certificate (PEM or DER) into the store, with the key the store holds for it.</summary>
+		public virtual void y(byte[] certificate, string keyPassword, string csp, int keyType) {
+			string text = Encoding.ASCII.GetString(certificate);
+			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate;
+			j(der, keyPassword, "*");
+		}
+		/// <summary>Adds certificate data (DER, PEM or PFX) to the store: to its file for file types, else not supported.</summary>
+		public virtual void j(byte[] certData, string dataPassword, string subject) {
+			var added = new CertificateContainer();
+			added.p(certData, dataPassword);
+			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
+			CertEntry entry = added.Selected();
+			foreach (CertEntry e in Entries()) if (!e.fJ() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.mg(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
+			Entries().Add(entry);
+			string file = StringUtil2.Vm(storeData).Trim();
+			if (storeType == 6 && file.Length > 0) {
+				var pem = new StringBuilder();
+				foreach (CertEntry e in Entries()) {
+					if (!e.fJ()) pem.Append(ChainValidator.CertificatePem(e.q()));
+					if (e.PrivateKey != null) pem.Append(ChainValidator.eS(e.PrivateKey, ""));
+				}
+				File.WriteAllText(file, pem.ToString());
+			} else if (storeType == 2 && file.Length > 0) {
+				File.WriteAllBytes(file, wO(password));
+			} else if (storeType != 3 && storeType != 7) {
+				throw new ApiException(282, "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.");
+			}
+		}
+	}
+
+	/// <summary>PKCS#7 (P7B) certificates (store types 11, 12); n gives the first one's encoding.</summary>
+	internal sealed class Pkcs7CertStore : StoreHelper {
+		public byte[] n() {
+			foreach (CertEntry e in Entries()) if (!e.fJ()) return e.q();
+			throw new ApiException(271, "No certificate in the PKCS#7 data.");
+		}
+	}
+
+	/// <summary>PEM, DER and public-key files and blobs (store types 6 and above), the CA bundles among them.</summary>
+	internal sealed class SystemCertStore : NativeCertStore { }
+
+	/// <summary>PFX files and blobs (store types 2, 3).</summary>
+	internal sealed class PemCertStore : SmartCardStore {
+		public PemCertStore() : base(false) { }
+	}
+
+	/// <summary>The Windows system stores (user 0, machine 1) and PFX/PEM data through CryptoAPI (crypt32). Windows only.</summary>
+	internal sealed unsafe class WindowsCertStore : CertificateStoreHandler {
+		private IntPtr store = IntPtr.Zero;
+
+		public override void G(int type, byte[] content, string storePassword) {
+			storeType = type;
+			storeData = content ?? Constants.j;
+			password = storePassword ?? "";
+			if (type == 0 || type == 1) store = WinSSL.CertOpenSystemStore(type, StringUtil2.Vm(storeData));
+			else store = Certificates.CertificateUtils.OpenStoreFromBytes(File.Exists(StringUtil2.Vm(storeData)) ? File.ReadAllBytes(StringUtil2.Vm(storeData)) : storeData, password, true);
+			if (store == IntPtr.Zero) throw new ApiException(271, "Cannot open certificate store: " + NSSystem.FormatLastError());
+		}
+		public override void AP() {
+			if (store != IntPtr.Zero) WinSSL.CertCloseStore(store, 0);
+			store = IntPtr.Zero;
+		}
+		private IEnumerable<IntPtr> Contexts() {
+			IntPtr context = IntPtr.Zero;
+			while ((context = WinSSL.CertEnumCertificatesInStore(store, context)) != IntPtr.Zero) yield return context;
+		}
+		public override CertificateChainEntry A(string subject, byte[] certData) {
+			IntPtr context = Certificates.CertificateUtils.FindMatchingCertificate(store, subject, certData != null && certData.Length > 0 ? certData : null, false);
+			if (context == IntPtr.Zero) return null;
+			try { return new CertificateChainEntry(new CertEntry(Certificates.CertificateUtils.H(context))); } finally { WinSSL.CertFreeCertificateContext(context); }
+		}
+		public override void Q(CertificateManager manager) {
+			foreach (IntPtr context in Contexts()) {
+				var entry = new CertEntry(Certificates.CertificateUtils.H(context));
+				int size = 0;
+				bool hasKey = WinSSL.CertGetCertificateContextProperty(context, 2, IntPtr.Zero, ref size);
+				manager.WriteCertListEntry(entry.q(), entry.U(), entry.T(), entry.H(), hasKey);
+			}
+		}
+		public override byte[] X(string exportPassword) {
+			var blob = new CRYPT_BLOB();
+			// EXPORT_PRIVATE_KEYS (4): first the size, then the data.
+			if (!WinSSL.PFXExportCertStoreEx(store, ref blob, exportPassword, IntPtr.Zero, 4)) throw new ApiException(288, "Cannot export certificate: " + NSSystem.FormatLastError());
+			byte[] data = new byte[blob.cbData];
+			blob.pbData = Marshal.AllocHGlobal(blob.cbData);
+			try {
+				if (!WinSSL.PFXExportCertStoreEx(store, ref blob, exportPassword, IntPtr.Zero, 4)) throw new ApiException(288, "Cannot export certificate: " + NSSystem.FormatLastError());
+				Marshal.Copy(blob.pbData, data, 0, data.Length);
+			} finally { Marshal.FreeHGlobal(blob.pbData); }
+			return data;
+		}
+		/// <summary>Imports the certificate of a subject from PFX data.</summary>
+		public void f(byte[] pfx, string subject, string pfxPassword, int action) {
+			IntPtr source = Certificates.CertificateUtils.OpenStoreFromBytes(pfx, pfxPassword, true);
+			if (source == IntPtr.Zero) throw new ApiException(271, "Cannot open PFX data: " + NSSystem.FormatLastError());
+			try {
+				IntPtr context = Certificates.CertificateUtils.FindMatchingCertificate(source, subject, null, false);
+				if (context == IntPtr.Zero) throw new ApiException(271, "Certificate not found: " + subject);
+				try { Certificates.CertificateUtils.AddCertificateToStore(store, context, action); } finally { WinSSL.CertFreeCertificateContext(context); }
+			} finally { WinSSL.CertCloseStore(source, 0); }
+		}
+		/// <summary>Imports PEM data with its key (as PFX).</summary>
+		public void L(byte[] pem, string subject, int action) {
+			var container = new CertificateContainer();
+			container.p(pem, "");
+			container.T(subject);
+			f(ChainValidator.Pfx(container.Selected().q(), container.Selected().PrivateKey, ""), subject, "", action);
+		}
+		/// <summary>Imports an encoded certificate.</summary>
+		public void m(byte[] der, int action) {
+			IntPtr added = IntPtr.Zero;
+			Certificates.CertificateUtils.AddEncodedCertificate(store, der, action, ref added);
+			if (added != IntPtr.Zero) WinSSL.CertFreeCertificateContext(added);
+		}
+		public override void y(byte[] certificate, string keyPassword, string csp, int keyType) {
+			string text = Encoding.ASCII.GetString(certificate);
+			m(text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate, 3);
+		}
+		public override void j(byte[] certData, string dataPassword, string subject) { f(certData, subject, dataPassword, 3); }
+	}
+
+	/// <summary>A CryptoAPI key container (advapi32): opened by j, its handle K, its key of a spec by m (handle r). Windows only.</summary>
+	internal sealed class CryptoProviderHandle : IDisposable {
+		private IntPtr provider = IntPtr.Zero, key = IntPtr.Zero;
+
+		/// <summary>The provider type of a CSP name (PROV_RSA_FULL 1, PROV_DSS_DH 13, PROV_RSA_AES 24); the name is kept.</summary>
+		public static uint g(ref string csp) {
+			string name = csp ?? "";
+			if (name.IndexOf("DSS", StringComparison.OrdinalIgnoreCase) >= 0) return 13;
+			if (name.IndexOf("AES", StringComparison.OrdinalIgnoreCase) >= 0) return 24;
+			return 1;
+		}
+		/// <summary>Opens a container of the CSP (null: the default container; type 0: the CSP's own type).</summary>
+		public void j(string csp, string container, uint flags) {
+			string name = csp;
+			uint type = g(ref name);
+			if (!WinSSL.CryptAcquireContext(ref provider, container, name, type, flags))
+				throw new ApiException(221, "Cannot open key container: " + NSSystem.FormatLastError());
+		}
+		public IntPtr K() { return provider; }
+		/// <summary>Gets the key of a spec (1 exchange, 2 signature).</summary>
+		public bool m(int keySpec) {
+			if (key != IntPtr.Zero) { WinSSL.CryptDestroyKey(key); key = IntPtr.Zero; }
+			return WinSSL.CryptGetUserKey(provider, (uint)keySpec, ref key);
+		}
+		public IntPtr r() { return key; }
+		public void Dispose() {
+			if (key != IntPtr.Zero) WinSSL.CryptDestroyKey(key);
+			if (provider != IntPtr.Zero) WinSSL.CryptReleaseContext(provider, 0);
+			key = provider = IntPtr.Zero;
+		}
+	}
+}
+
+namespace CloudStorage {
+	using System.Collections.Generic;
+	using Net.Pkcs11Interop.Common;
+	using Net.Pkcs11Interop.HighLevelAPI;
+
+	/// <summary>A PKCS#11 library (a smart card or HSM driver) through the Pkcs11Interop package: its path (J/E), slot event (K),
+	/// slots (I refreshes, q lists), a token session (N opens with a PIN), its certificates (e) and close (W).</summary>
+	internal sealed class Pkcs11Provider {
+		private readonly object syncRoot;
+		private readonly Pkcs11InteropFactories factories = new Pkcs11InteropFactories();
+		private IPkcs11Library library;
+		private ISession session;
+		private string path = "";
+		private ulong slotId;
+		private readonly List<Equipment> slots = new List<Equipment>();
+
+		public Pkcs11Provider(object owner, object syncRoot) { this.syncRoot = syncRoot ?? new object(); }
+
+		public string J() { return path; }
+		/// <summary>Sets the library's path; a different one closes the library loaded.</summary>
+		public void E(string value) {
+			if (value != path) W();
+			path = value ?? "";
+		}
+		private IPkcs11Library Library() {
+			lock (syncRoot) {
+				if (library == null) {
+					if (path.Length == 0) throw new ApiException(202, "PKCS11DllPath must be set first.");
+					try { library = factories.Pkcs11LibraryFactory.LoadPkcs11Library(factories, path, AppType.MultiThreaded); }
+					catch (Exception ex) { throw new ApiException(ex, 271, "Cannot load PKCS#11 library: " + ex.Message); }
+				}
+				return library;
+			}
+		}
+		/// <summary>True when a slot event (a token inserted or removed) happened since the last check.</summary>
+		public bool K() {
+			bool occurred;
+			ulong slot;
+			Library().WaitForSlotEvent(WaitType.NonBlocking, out occurred, out slot);
+			return occurred;
+		}
+		/// <summary>Reads the slots that hold a token.</summary>
+		public void I() {
+			slots.Clear();
+			foreach (ISlot slot in Library().GetSlotList(SlotsType.WithTokenPresent)) {
+				ISlotInfo info = slot.GetSlotInfo();
+				ITokenInfo token = slot.GetTokenInfo();
+				slots.Add(new Equipment((int)info.SlotId, info.SlotDescription, info.ManufacturerId, info.SlotFlags.TokenPresent, token.Model, token.Label, token.SerialNumber));
+			}
+		}
+		public List<Equipment> q() { return slots; }
+		public ulong SlotId() { return slotId; }
+		/// <summary>Loads the library of a path and logs in to the first token with the PIN.</summary>
+		public void N(string libraryPath, string pin) {
+			E(libraryPath);
+			List<ISlot> tokens = Library().GetSlotList(SlotsType.WithTokenPresent);
+			if (tokens.Count == 0) throw new ApiException(271, "No PKCS#11 token present.");
+			slotId = tokens[0].SlotId;
+			session = tokens[0].OpenSession(SessionType.ReadOnly);
+			if (!string.IsNullOrEmpty(pin)) session.Login(CKU.CKU_USER, pin);
+		}
+		/// <summary>The token's X.509 certificates.</summary>
+		public ObjectList2 e() {
+			if (session == null) throw new ApiException(272, "No PKCS#11 session is open.");
+			var result = new ObjectList2();
+			var search = new List<IObjectAttribute> { factories.ObjectAttributeFactory.Create(CKA.CKA_CLASS, CKO.CKO_CERTIFICATE) };
+			foreach (IObjectHandle handle in session.FindAllObjects(search)) {
+				List<IObjectAttribute> value = session.GetAttributeValue(handle, new List<CKA> { CKA.CKA_VALUE });
+				result.Add(new CertificateHandle(value[0].GetValueAsByteArray()));
+			}
+			return result;
+		}
+		/// <summary>Closes the session and the library.</summary>
+		public void W() {
+			lock (syncRoot) {
+				if (session != null) { try { session.Logout(); } catch (Pkcs11Exception) { } session.Dispose(); session = null; }
+				if (library != null) { library.Dispose(); library = null; }
+				slots.Clear();
+			}
+		}
+	}
+}
