@@ -39,10 +39,14 @@ namespace CloudStorage {
 		public byte[] b() { return value; }
 	}
 
-	/// <summary>The keyUsage BIT STRING of its bytes j (low byte first).</summary>
+	/// <summary>The keyUsage BIT STRING of flags given as big-endian bytes j (decipherOnly 0x8000 high): their low byte is the first byte of the bits.</summary>
 	internal sealed class DerEncoder {
 		public byte[] j = Constants.j;
-		public byte[] b() { return new KeyUsageBitString { g = j }.p(); }
+		public byte[] b() {
+			byte[] bits = (byte[])j.Clone();
+			Array.Reverse(bits);
+			return new KeyUsageBitString { g = bits }.p();
+		}
 	}
 
 	/// <summary>One value set of a request attribute (D sets its encoded value).</summary>

@@ -49,10 +49,10 @@ namespace CloudStorage {
 			}
 			return flags;
 		}
-		/// <summary>A keyUsage value of flags (DerEncoder's bytes: low byte first).</summary>
+		/// <summary>A keyUsage value of flags.</summary>
 		public static byte[] KeyUsageValue(int flags) {
 			var writer = new DerEncoder();
-			writer.j = new[] { (byte)flags, (byte)(flags >> 8) };
+			writer.j = StringUtil2.C(flags, 2);
 			return writer.b();
 		}
 
@@ -208,13 +208,71 @@ namespace CloudStorage {
 			if (extensions != null && extensions.Count > 0) tbs.Add(Asn1Node.Encode(0xa3, Asn1Node.Sequence(extensions.ToArray())));
 			return Signed(Asn1Node.Sequence(tbs.ToArray()), signingKey, hash);
 		}
-		/// <summary>A PFX of a certificate with its key, protected by a password.</summary>
+		/// <summary>A PFX (PKCS#12) of a certificate and its key (none when null), protected by a password: the certificate in a plain
+		/// bag, the key in a shrouded bag (PBE-SHA1-3DES), both with the same localKeyId, and an HMAC-SHA1 MAC (RFC 7292).</summary>
 		public static byte[] Pfx(byte[] certificate, PrivateKeyInfo key, string password) {
-			var cert = new X509Certificate2(certificate);
-			var rsa = new RSACryptoServiceProvider();
-			rsa.ImportParameters(Rsa(key));
-			cert.PrivateKey = rsa;
-			return new X509Certificate2Collection(cert).Export(X509ContentType.Pfx, password ?? "");
+			const int iterations = 2048;
+			byte[] pw = Asn1Node.Concat(Encoding.BigEndianUnicode.GetBytes(password ?? ""), new byte[2]);
+			byte[] keyId = StringUtil2.p(7, certificate);
+			byte[] attrs = Asn1Node.Encode(0x31, Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.9.21"), Asn1Node.Encode(0x31, Asn1Node.Encode(4, keyId))));
+			Func<byte[], byte[]> data = content => Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1"), Asn1Node.Encode(0xa0, Asn1Node.Encode(4, content)));
+			byte[] certBag = Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.3"),
+				Asn1Node.Encode(0xa0, Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.9.22.1"), Asn1Node.Encode(0xa0, Asn1Node.Encode(4, certificate)))), attrs);
+			var safes = new List<byte[]> { data(Asn1Node.Sequence(certBag)) };
+			var random = RandomNumberGenerator.Create();
+			if (key != null) {
+				byte[] salt = new byte[8];
+				random.GetBytes(salt);
+				byte[] encrypted;
+				using (var des = TripleDES.Create()) {
+					des.Mode = CipherMode.CBC; des.Padding = PaddingMode.PKCS7;
+					using (ICryptoTransform t = des.CreateEncryptor(Pkcs12Kdf(1, pw, salt, iterations, 24), Pkcs12Kdf(2, pw, salt, iterations, 8))) {
+						byte[] plain = Pkcs8Der(key);
+						encrypted = t.TransformFinalBlock(plain, 0, plain.Length);
+					}
+				}
+				byte[] shrouded = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.1.3"), Asn1Node.Sequence(Asn1Node.Encode(4, salt), Int(StringUtil2.C(iterations, 4)))),
+					Asn1Node.Encode(4, encrypted));
+				safes.Add(data(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.2"), Asn1Node.Encode(0xa0, shrouded), attrs))));
+			}
+			byte[] authSafe = Asn1Node.Sequence(safes.ToArray());
+			byte[] macSalt = new byte[8];
+			random.GetBytes(macSalt);
+			byte[] mac;
+			using (var hmac = new HMACSHA1(Pkcs12Kdf(3, pw, macSalt, iterations, 20))) mac = hmac.ComputeHash(authSafe);
+			byte[] macData = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }), Asn1Node.Encode(4, mac)),
+				Asn1Node.Encode(4, macSalt), Int(StringUtil2.C(iterations, 4)));
+			return Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 3 }), data(authSafe), macData);
+		}
+		/// <summary>The PKCS#12 key derivation (RFC 7292 B.2) with SHA-1: purpose 1 key, 2 IV, 3 MAC key.</summary>
+		private static byte[] Pkcs12Kdf(byte id, byte[] password, byte[] salt, int iterations, int length) {
+			const int u = 20, v = 64;
+			Func<byte[], byte[]> fill = src => {
+				byte[] r = new byte[src.Length == 0 ? 0 : v * ((src.Length + v - 1) / v)];
+				for (int i = 0; i < r.Length; i++) r[i] = src[i % src.Length];
+				return r;
+			};
+			byte[] d = new byte[v];
+			for (int i = 0; i < v; i++) d[i] = id;
+			byte[] input = Asn1Node.Concat(fill(salt), fill(password));
+			byte[] result = new byte[length];
+			using (var sha1 = SHA1.Create())
+				for (int done = 0; done < length; done += u) {
+					byte[] a = sha1.ComputeHash(Asn1Node.Concat(d, input));
+					for (int r = 1; r < iterations; r++) a = sha1.ComputeHash(a);
+					Array.Copy(a, 0, result, done, Math.Min(u, length - done));
+					byte[] b = new byte[v];
+					for (int i = 0; i < v; i++) b[i] = a[i % u];
+					for (int j = 0; j < input.Length; j += v) {
+						int carry = 1;
+						for (int k = v - 1; k >= 0; k--) {
+							carry += input[j + k] + b[k];
+							input[j + k] = (byte)carry;
+							carry >>= 8;
+						}
+					}
+				}
+			return result;
 		}
 		/// <summary>Creates a certificate and its key as PFX data: self-signed when issuer is null, else signed by the issuer's key;
 		/// key is the key to sign with (and, self-signed, the certificate's own key); a new one of keyLength bits when null.</summary>
@@ -274,7 +332,6 @@ namespace CloudStorage {
 			}
 			case "DER": case "CER": return StringUtil2.W(entry.q());
 			case "PFX": case "PKCS12":
-				if (key == null) return new X509Certificate2Collection(new X509Certificate2(entry.q())).Export(X509ContentType.Pfx, password ?? "");
 				return Pfx(entry.q(), key, password);
 			case "JWK": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
@@ -287,12 +344,15 @@ namespace CloudStorage {
 						.Append("\",\"dp\":\"").Append(B64Url(p.DP)).Append("\",\"dq\":\"").Append(B64Url(p.DQ)).Append("\",\"qi\":\"").Append(B64Url(p.InverseQ)).Append('"');
 				}
 				Hashtable certAttrs = attributes == null ? null : attributes["CertAttrs"] as Hashtable;
+				// JWK members as the JWK_n_name attributes give them: n is 2 for a string, 1 for a comma list, 6 for JSON as is.
 				if (certAttrs != null)
 					foreach (DictionaryEntry a in certAttrs) {
 						string name = a.Key as string;
 						if (name == null || !name.StartsWith("JWK_", StringComparison.Ordinal) || name.Length < 7 || a.Value == null) continue;
 						string value = a.Value.ToString();
-						json.Append(",\"").Append(name.Substring(6)).Append("\":").Append(value.StartsWith("[", StringComparison.Ordinal) ? value : "\"" + value.Replace("\"", "\\\"") + "\"");
+						Func<string, string> quote = t => "\"" + t.Trim().Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"";
+						string json1 = name[4] == '6' ? value : name[4] == '1' ? "[" + string.Join(",", Array.ConvertAll(value.Split(','), t => quote(t))) + "]" : quote(value);
+						json.Append(",\"").Append(name.Substring(6)).Append("\":").Append(json1);
 					}
 				return StringUtil2.Vf(json.Append('}').ToString());
 			}

@@ -159,14 +159,11 @@ namespace CloudStorage {
 			}
 			return list;
 		}
-		/// <summary>The certificate's attributes (subject, issuer, dates, key), kept with the handle (the JWK attributes are set on them).</summary>
+		/// <summary>The certificate's attributes, kept with the handle, under names with a 6-character prefix: the JWK members
+		/// ("JWK_2_alg": 2 a string, 1 a list, 6 JSON as is) and the PKCS#11 store ("PKCS11_DLL_PATH", "PKCS11_SLOT_ID").</summary>
 		public Hashtable U() {
-			if (attributes != null) return attributes;
-			var h = attributes = new Hashtable();
-			if (entry == null) return h;
-			h["Subject"] = entry.U(); h["Issuer"] = entry.T(); h["SerialNumber"] = entry.H();
-			h["NotBefore"] = entry.D(); h["NotAfter"] = entry.r(); h["KeyAlgorithm"] = entry.W();
-			return h;
+			if (attributes == null) attributes = new Hashtable();
+			return attributes;
 		}
 		/// <summary>Store type 20: the store data is a PKCS#11 library's path, the password the token's PIN.</summary>
 		private void LoadPkcs11() {

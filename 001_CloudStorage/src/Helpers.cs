@@ -22,7 +22,8 @@ namespace CloudStorage {
 		public static object D(Hashtable table, object key) { return table[key]; }
 		public static void j(Hashtable table, object key, object value) { table[key] = value; }
 		public static void Put(Hashtable table, string key, string value) { table[key] = value; }
-		public static IEnumerator p(IEnumerable items) { return items.GetEnumerator(); }
+		/// <summary>The items of a collection; of a dictionary, its keys.</summary>
+		public static IEnumerator p(IEnumerable items) { IDictionary map = items as IDictionary; return map != null ? map.Keys.GetEnumerator() : items.GetEnumerator(); }
 		public static string GetAddress(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Address.ToString(); }
 		public static int GetPort(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Port; }
 		public static string GetHostName() { return Dns.GetHostName(); }
