@@ -315,7 +315,7 @@ namespace CloudStorage {
 		}
 
 		// ---- export ----
-		/// <summary>A certificate (with its key when asked) in a format: PEM, DER/CER, PFX/PKCS12, JWK, OpenSSH/SSH (error 292 for others).</summary>
+		/// <summary>A certificate (with its key when asked) in a format: PEM, DER/CER, P7B, PFX/PKCS12, JWK, OpenSSH/SSH (error 292 for others).</summary>
 		public static byte[] E(CertificateContainer container, string format, bool exportKey, string password, Hashtable attributes) {
 			CertEntry entry = container.Selected();
 			if (entry == null) throw new ApiException(272, "No certificate to export.");
@@ -331,6 +331,7 @@ namespace CloudStorage {
 				return StringUtil2.Vf(pem.ToString());
 			}
 			case "DER": case "CER": return StringUtil2.W(entry.q());
+			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.q() });
 			case "PFX": case "PKCS12":
 				return Pfx(entry.q(), key, password);
 			case "JWK": {
@@ -366,6 +367,12 @@ namespace CloudStorage {
 			}
 			default: throw new ApiException(292, "Unsupported format: " + format);
 			}
+		}
+		/// <summary>A PKCS#7 (P7B) of certificates: a SignedData with no content and no signers.</summary>
+		public static byte[] Pkcs7(IList<byte[]> certificates) {
+			byte[] signedData = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(0x31, Constants.j), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1")),
+				Asn1Node.Encode(0xa0, Asn1Node.Concat(new List<byte[]>(certificates).ToArray())), Asn1Node.Encode(0x31, Constants.j));
+			return Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.2"), Asn1Node.Encode(0xa0, signedData));
 		}
 		private static string B64Url(byte[] data) { return Convert.ToBase64String(new KeyNumber(data).Bytes()).TrimEnd('=').Replace('+', '-').Replace('/', '_'); }
 

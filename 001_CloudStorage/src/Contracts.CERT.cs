@@ -106,8 +106,12 @@ namespace CloudStorage {
 		public string vB() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
 		/// <summary>The key algorithm's name.</summary>
 		public string vG() { return entry == null ? "" : entry.W(); }
-		/// <summary>The SubjectPublicKeyInfo encoding.</summary>
-		public byte[] pc() { return entry == null || entry.PublicKey() == null ? Constants.j : entry.PublicKey().Encoded; }
+		/// <summary>The certificate and the others of its store as PKCS#7 (P7B) data.</summary>
+		public byte[] pc() {
+			var certs = new List<byte[]>();
+			foreach (CertificateHandle c in pm()) certs.Add(c.pj());
+			return ChainValidator.Pkcs7(certs);
+		}
 		/// <summary>The chain to send with the certificate: the certificate, then each issuer found in its store or in the extra PEM certificates.</summary>
 		public CertificateHandle[] l(string extraCertificates) {
 			var pool = Entries();
