@@ -8,7 +8,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Text;
 
 // ChainValidator's certificate-creation and key helpers that CertificateManager calls (issue 18): keys, names,
-// extensions, certificates and certificate requests in DER, and their export formats. RSA keys only.
+// extensions, certificates and certificate requests in DER, and their export formats. RSA and ECDSA (P-256/384/521) keys.
 namespace CloudStorage {
 	internal sealed partial class ChainValidator {
 		/// <summary>The private key format of PEM output (KeyFormat): 0 PKCS#8 ("PRIVATE KEY"), 1 PKCS#1 ("RSA PRIVATE KEY").</summary>
@@ -91,12 +91,34 @@ namespace CloudStorage {
 		/// <summary>A new key of an algorithm ("RSA") and size.</summary>
 		public static PrivateKeyInfo ep(string algorithm, int bits) {
 			string a = (algorithm ?? "").ToUpperInvariant();
+			if (a.StartsWith("ECDSA", StringComparison.Ordinal)) return EcKey(a.Contains("384") ? 24 : a.Contains("521") ? 25 : 23);
 			if (a.Length > 0 && a != "RSA" && a != "RSA_RSA" && a != "RSAENCRYPTION")
 				throw new ApiException(202, "Unsupported key algorithm: " + algorithm);
 			using (var rsa = new RSACryptoServiceProvider(bits <= 0 ? 2048 : bits)) {
 				rsa.PersistKeyInCsp = false;
 				return new PrivateKeyInfo { Rsa = rsa.ExportParameters(true), Algorithm = "1.2.840.113549.1.1.1" };
 			}
+		}
+		/// <summary>A new ECDSA key on a curve (group 23 P-256, 24 P-384, 25 P-521) as PKCS#8 (ECPrivateKey with its public point).</summary>
+		private static PrivateKeyInfo EcKey(int group) {
+			EcCurve curve = EcCurve.ForGroup(group);
+			System.Numerics.BigInteger d = TlsMath.Random(curve.N);
+			byte[] point = curve.Encode(curve.Multiply(d, curve.Gx, curve.Gy));
+			byte[] ecKey = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(4, TlsMath.Bytes(d, curve.Size)),
+				Asn1Node.Encode(0xa1, Asn1Node.Encode(3, Asn1Node.Concat(new byte[1], point))));
+			byte[] pkcs8 = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.10045.2.1"), Asn1Node.Oid(curve.Oid)), Asn1Node.Encode(4, ecKey));
+			return new PrivateKeyInfo { Pkcs8 = pkcs8, Algorithm = "1.2.840.10045.2.1" };
+		}
+		/// <summary>The curve, private scalar and public point of an EC key's PKCS#8.</summary>
+		private static EcCurve EcParts(PrivateKeyInfo key, out System.Numerics.BigInteger d, out byte[] point) {
+			Asn1Node pkcs8 = new Asn1Node(key.Pkcs8);
+			EcCurve curve = EcCurve.ForOid(pkcs8.Xd(1).Xd(1).Xa());
+			Asn1Node ecKey = new Asn1Node(pkcs8.Xd(2).n(0));
+			d = TlsMath.Num(ecKey.Xd(1).n(0));
+			point = null;
+			for (int i = 2; i < ecKey.Xm(); i++) if (ecKey.Xd(i).a() == 0xa1) point = ecKey.Xd(i).Xd(0).n(1);
+			if (point == null) point = curve.Encode(curve.Multiply(d, curve.Gx, curve.Gy));
+			return curve;
 		}
 		private static RSAParameters Rsa(PrivateKeyInfo key) {
 			if (key == null || !key.Rsa.HasValue) throw new ApiException(202, "An RSA private key is required.");
@@ -105,6 +127,12 @@ namespace CloudStorage {
 		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).C(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
 		/// <summary>The SubjectPublicKeyInfo of a key.</summary>
 		public static byte[] PublicKeyDer(PrivateKeyInfo key) {
+			if (key != null && key.S()) {
+				System.Numerics.BigInteger d;
+				byte[] point;
+				EcCurve curve = EcParts(key, out d, out point);
+				return Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.10045.2.1"), Asn1Node.Oid(curve.Oid)), Asn1Node.Encode(3, Asn1Node.Concat(new byte[1], point)));
+			}
 			RSAParameters p = Rsa(key);
 			byte[] rsaKey = Asn1Node.Sequence(Int(p.Modulus), Int(p.Exponent));
 			return Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.1.1"), new byte[] { 5, 0 }),
@@ -179,12 +207,23 @@ namespace CloudStorage {
 			if (h.Length == 0 || h.Contains("SHA256")) return "SHA256";
 			throw new ApiException(202, "Unsupported signature algorithm: " + signatureAlgorithm);
 		}
+		private static byte[] SignatureAlgorithmDer(string hash, PrivateKeyInfo key) {
+			if (key == null || !key.S()) return SignatureAlgorithmDer(hash);
+			return Asn1Node.Sequence(Asn1Node.Oid(hash == "SHA1" ? "1.2.840.10045.4.1" : hash == "SHA384" ? "1.2.840.10045.4.3.3" : hash == "SHA512" ? "1.2.840.10045.4.3.4" : "1.2.840.10045.4.3.2"));
+		}
 		private static byte[] SignatureAlgorithmDer(string hash) {
 			string oid = hash == "SHA1" ? "1.2.840.113549.1.1.5" : hash == "SHA384" ? "1.2.840.113549.1.1.12" : hash == "SHA512" ? "1.2.840.113549.1.1.13" : "1.2.840.113549.1.1.11";
 			return Asn1Node.Sequence(Asn1Node.Oid(oid), new byte[] { 5, 0 });
 		}
 		/// <summary>data signed (SEQUENCE of data, algorithm, BIT STRING signature) with an RSA key.</summary>
 		private static byte[] Signed(byte[] data, PrivateKeyInfo key, string hash) {
+			if (key != null && key.S()) {
+				System.Numerics.BigInteger d;
+				byte[] point;
+				EcCurve curve = EcParts(key, out d, out point);
+				byte[] signature = curve.Sign(HashAlgorithm.Create(hash).ComputeHash(data), d);
+				return Asn1Node.Sequence(data, SignatureAlgorithmDer(hash, key), Asn1Node.Encode(3, Asn1Node.Concat(new byte[1], signature)));
+			}
 			using (var rsa = new RSACryptoServiceProvider()) {
 				rsa.PersistKeyInCsp = false;
 				rsa.ImportParameters(Rsa(key));
@@ -203,7 +242,7 @@ namespace CloudStorage {
 		private static byte[] Certificate(byte[] subjectName, byte[] publicKey, int serial, int validityOffset, int validityDays, byte[] issuerName, PrivateKeyInfo signingKey, List<byte[]> extensions, string signatureAlgorithm) {
 			string hash = HashName(signatureAlgorithm);
 			DateTime from = DateTime.UtcNow.Date.AddDays(validityOffset);
-			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.C(serial, 4)), SignatureAlgorithmDer(hash),
+			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.C(serial, 4)), SignatureAlgorithmDer(hash, signingKey),
 				issuerName ?? subjectName, Asn1Node.Sequence(Time(from), Time(from.AddDays(validityDays))), subjectName, publicKey };
 			if (extensions != null && extensions.Count > 0) tbs.Add(Asn1Node.Encode(0xa3, Asn1Node.Sequence(extensions.ToArray())));
 			return Signed(Asn1Node.Sequence(tbs.ToArray()), signingKey, hash);
@@ -245,7 +284,7 @@ namespace CloudStorage {
 			return Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 3 }), data(authSafe), macData);
 		}
 		/// <summary>The PKCS#12 key derivation (RFC 7292 B.2) with SHA-1: purpose 1 key, 2 IV, 3 MAC key.</summary>
-		private static byte[] Pkcs12Kdf(byte id, byte[] password, byte[] salt, int iterations, int length) {
+		internal static byte[] Pkcs12Kdf(byte id, byte[] password, byte[] salt, int iterations, int length) {
 			const int u = 20, v = 64;
 			Func<byte[], byte[]> fill = src => {
 				byte[] r = new byte[src.Length == 0 ? 0 : v * ((src.Length + v - 1) / v)];

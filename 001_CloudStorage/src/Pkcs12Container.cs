@@ -131,12 +131,59 @@ namespace CloudStorage {
 
 		private void ParsePfx(byte[] data, string password) {
 			var collection = new X509Certificate2Collection();
-			collection.Import(data, password, X509KeyStorageFlags.Exportable);
+			try {
+				collection.Import(data, password, X509KeyStorageFlags.Exportable);
+			} catch (CryptographicException) {
+				ParsePfxBags(data, password);
+				return;
+			}
 			foreach (X509Certificate2 cert in collection) {
 				var entry = new CertEntry(cert.RawData);
-				if (cert.HasPrivateKey && cert.PrivateKey is RSA) entry.PrivateKey = new PrivateKeyInfo { Rsa = ((RSA)cert.PrivateKey).ExportParameters(true), Algorithm = "1.2.840.113549.1.1.1" };
+				AsymmetricAlgorithm privateKey = null;
+				try { privateKey = cert.HasPrivateKey ? cert.PrivateKey : null; } catch (NotSupportedException) { } catch (CryptographicException) { }
+				if (privateKey is RSA) entry.PrivateKey = new PrivateKeyInfo { Rsa = ((RSA)privateKey).ExportParameters(true), Algorithm = "1.2.840.113549.1.1.1" };
 				certs.Add(entry);
 			}
+			if (certs.Count == 1 && certs[0].PrivateKey == null) {
+				// A key the platform did not take (an EC key): read from the shrouded key bag.
+				try { ParsePfxBags(data, password); } catch (ApiException) { }
+			}
+		}
+
+		/// <summary>Reads a PFX's plain certificate bags and its shrouded key bags (PBE-SHA1-3DES, RFC 7292), as
+		/// ChainValidator.Pfx writes them; the key goes to the certificate.</summary>
+		private void ParsePfxBags(byte[] data, string password) {
+			byte[] pw = Asn1Node.Concat(Encoding.BigEndianUnicode.GetBytes(password ?? ""), new byte[2]);
+			Asn1Node authSafe = new Asn1Node(new Asn1Node(data).Xd(1).Xd(1).Xd(0).n(0));
+			var found = new List<CertEntry>();
+			PrivateKeyInfo key = null;
+			for (int i = 0; i < authSafe.Xm(); i++) {
+				Asn1Node info = authSafe.Xd(i);
+				if (info.Xd(0).Xa() != "1.2.840.113549.1.7.1") continue;
+				Asn1Node bags = new Asn1Node(info.Xd(1).Xd(0).n(0));
+				for (int b = 0; b < bags.Xm(); b++) {
+					Asn1Node bag = bags.Xd(b);
+					string type = bag.Xd(0).Xa();
+					if (type == "1.2.840.113549.1.12.10.1.3") found.Add(new CertEntry(bag.Xd(1).Xd(0).Xd(1).Xd(0).n(0)));
+					else if (type == "1.2.840.113549.1.12.10.1.2") {
+						Asn1Node shrouded = bag.Xd(1).Xd(0), alg = shrouded.Xd(0);
+						if (alg.Xd(0).Xa() != "1.2.840.113549.1.12.1.3") throw new ApiException(271, "Unsupported PFX key encryption.");
+						byte[] salt = alg.Xd(1).Xd(0).n(0);
+						int iterations = (int)alg.Xd(1).Xd(1).Int();
+						using (var des = TripleDES.Create()) {
+							des.Mode = CipherMode.CBC; des.Padding = PaddingMode.PKCS7;
+							using (ICryptoTransform t = des.CreateDecryptor(ChainValidator.Pkcs12Kdf(1, pw, salt, iterations, 24), ChainValidator.Pkcs12Kdf(2, pw, salt, iterations, 8))) {
+								byte[] encrypted = shrouded.Xd(1).n(0);
+								try { key = PrivateKeyInfo.Parse(t.TransformFinalBlock(encrypted, 0, encrypted.Length), true); }
+								catch (CryptographicException) { throw new ApiException(271, "Invalid PFX password."); }
+							}
+						}
+					}
+				}
+			}
+			if (found.Count == 0) throw new ApiException(271, "No certificate in the PFX data.");
+			if (certs.Count == 0) certs.AddRange(found);
+			if (key != null) certs[0].PrivateKey = key;
 		}
 
 		/// <summary>Gives each certificate the private key of its public key.</summary>
