@@ -10,133 +10,394 @@ namespace CloudStorage {
 		protected ClientBase(object owner, object config) : base(owner, config) {
 		}
 
-		// TransferBase's abstract steps, shared by the JSON clients.
-		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task ReportErrorAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task SendBodyAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>The JSON reader of the last response body.</summary>
+		protected internal readonly XmlReader ResponseJson = new XmlReader();
+		/// <summary>The JSON writer of the next request body.</summary>
+		protected internal readonly JsonTextWriter RequestJson = new JsonTextWriter();
+		private string accessToken = "";
+		private int authMechanism;
+
+		// TransferBase's abstract steps, shared by the JSON clients: a request goes out through WriteBytesAsync,
+		// an error body through HandleRemoteErrorAsync, and a response body through ParseResponseAsync.
+		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { return WriteBytesAsync(command, expectedCode, data, length, flag); }
+		protected internal override Task ReportErrorAsync(TextBuffer2 body) { return HandleRemoteErrorAsync(body); }
+		protected internal override Task SendBodyAsync(TextBuffer2 body) { return ParseResponseAsync(body); }
 
 		// Steps that the clients override.
-		protected internal virtual Task ApplyQueryAsync(TextBuffer2 query) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task AuthorizeAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task ConnectAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string dy() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void GB(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string GetAccessToken() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void SetAccessToken(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual int GetAuthMechanism() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> GetConfigValueAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task HandleRemoteErrorAsync(TextBuffer2 response) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task ParseResponseAsync(TextBuffer2 response) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual Task ReinitializeAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void Reset() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>Appends the query parameters (AdditionalHeaders) to a URL.</summary>
+		protected internal virtual Task ApplyQueryAsync(TextBuffer2 query) {
+			for (int index = 0; index < AdditionalHeaders.Count; index++) {
+				QueryParam param = (QueryParam)AdditionalHeaders[index];
+				query.r(query.K().IndexOf('?') < 0 ? '?' : '&');
+				query.eO(param.x());
+				query.r('=');
+				query.eO(param.I());
+			}
+			return Task.FromResult(0);
+		}
+		/// <summary>Makes the access token the request's Bearer authorization.</summary>
+		public virtual Task AuthorizeAsync() {
+			if (accessToken.Length > 0) GB("Bearer " + accessToken);
+			return Task.FromResult(0);
+		}
+		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
+		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
+		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
+			chunk.I(tb());
+			return Task.FromResult(0);
+		}
+		public virtual new string dy() { return base.dy(); }
+		/// <summary>A GET of the URL in request, the body read into the JSON reader.</summary>
+		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.K(), 1, ""); }
+		/// <summary>The client's config level; the rest goes to the transfer settings.</summary>
+		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
+		public virtual new void GB(string value) { base.GB(value); }
+		public virtual string GetAccessToken() { return accessToken; }
+		public virtual void SetAccessToken(string value) { accessToken = value ?? ""; }
+		public virtual int GetAuthMechanism() { return authMechanism; }
+		protected internal virtual Task<string> GetConfigValueAsync(CommandRequest request) { return ExecuteRequestAsync(request); }
+		/// <summary>An error response: its JSON message (error.message, message, error_description or error) as error 600.</summary>
+		protected internal virtual async Task HandleRemoteErrorAsync(TextBuffer2 response) {
+			string text = response.K();
+			string message = text;
+			try {
+				await ResponseJson.cM(text);
+				foreach (string path in new[] { "/json/error/message", "/json/message", "/json/error_description", "/json/error_summary", "/json/error" }) {
+					if (ResponseJson.cU(path)) {
+						ResponseJson.cY(path);
+						message = ResponseJson.GetXText();
+						break;
+					}
+				}
+			} catch (ApiException) {
+			}
+			throw new ApiException(600, "Server Error: " + message);
+		}
+		/// <summary>A JSON response body goes into the reader; any other body leaves it empty.</summary>
+		protected internal virtual async Task ParseResponseAsync(TextBuffer2 response) {
+			string text = response.K().Trim();
+			ResponseJson.r();
+			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.cM(text);
+		}
+		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { return GetConfigValueAsync(request); }
+		public virtual Task ReinitializeAsync() {
+			ResetState();
+			return Task.FromResult(0);
+		}
+		protected internal virtual void Reset() {
+			ResetRequestState();
+			ResetJsonWriter();
+			ResponseJson.r();
+		}
 		/// <summary>The clients override a protected ResetState; HttpRequestSender's public one stays as it is.</summary>
-		protected internal new virtual void ResetState() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetTransfer() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetTransferState() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task UploadChunkAsync(ByteBuffer2 chunk, long offset) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		protected internal new virtual void ResetState() {
+			Reset();
+			accessToken = "";
+		}
+		protected internal virtual void ResetTransfer() { EndProgress(); }
+		protected internal virtual void ResetTransferState() {
+			ResetTransfer();
+			StartByte = 0;
+		}
+		/// <summary>Sends a chunk of an upload to the current URL (PUT).</summary>
+		protected internal virtual Task UploadChunkAsync(ByteBuffer2 chunk, long offset) { return WriteChunkAsync(chunk, offset); }
+		protected internal virtual Task UploadFragmentAsync(string path, int offset, byte[] buffer, int count, bool isLast) {
+			byte[] data = new byte[count];
+			Buffer.BlockCopy(buffer, offset, data, 0, count);
+			return WriteBytesAsync(path, 5, data, count, isLast);
+		}
+		/// <summary>One request: URL, body bytes (length -1: all), then the send with the error and body steps.</summary>
+		protected internal virtual async Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) {
+			if (data == null) data = CharsetHolder.awa;
+			if (length < 0 || length > data.Length) length = data.Length;
+			byte[] body = new byte[length];
+			Buffer.BlockCopy(data, 0, body, 0, length);
+			LW(url);
+			LF(body);
+			await SendWithRetryAsync(method, retry);
+		}
+		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.b(), chunk.r(), true); }
 
 		// Shared helpers that the clients call.
-		public void @in(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task AuthorizeAccountAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int C() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ClearError() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		/// <summary>Writes a JSON property of a type.</summary>
-		public Task f(string name, string value, int type) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public new void @in(string value) { base.@in(value); }
+		/// <summary>Authorizes the account (AuthorizeAsync).</summary>
+		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
+		/// <summary>The number of children of the selected JSON node.</summary>
+		public new int C() { return ResponseJson.Lm(); }
+		public void ClearError() { D(null); }
+		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
+		public Task f(string name, string value, int type) {
+			if (type == 1) RequestJson.Raw(name, value);
+			else if (type != 2 || !string.IsNullOrEmpty(value)) RequestJson.String(name, value);
+			return Task.FromResult(0);
+		}
 		/// <summary>Writes a JSON number property.</summary>
-		public Task f(string name, long value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> G(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GN(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetResponseText() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task f(string name, long value) {
+			RequestJson.Number(name, value);
+			return Task.FromResult(0);
+		}
+		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
+		/// <summary>The Content-Type of the request body.</summary>
+		public void GN(string value) { LX(value); }
+		public string GetResponseText() { return awn.Y(tb()); }
 		/// <summary>Writes a JSON string property.</summary>
-		public Task i(string name, string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task i(string name, string value) {
+			RequestJson.String(name, value);
+			return Task.FromResult(0);
+		}
 		/// <summary>The value at the selected JSON path.</summary>
-		public string I() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ih(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ir(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void K() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LW(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LX(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void m(string name, object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public string I() { return ResponseJson.GetXText(); }
+		public new void ih(string value) { base.ih(value); }
+		public new void ir(string value) { base.ir(value); }
+		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
+		public new void K() {
+			ResetRequestState();
+			ResetJsonWriter();
+		}
+		public new void LW(string value) { base.LW(value); }
+		public new void LX(string value) { base.LX(value); }
+		/// <summary>Writes a JSON property whose value is a number or a boolean.</summary>
+		public Task m(string name, object value) {
+			if (value is bool) RequestJson.Boolean(name, (bool)value);
+			else RequestJson.Raw(name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
+			return Task.FromResult(0);
+		}
 		/// <summary>Writes a JSON bool property.</summary>
-		public Task R(string name, bool value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string ReadStringValue() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ResetJsonWriter() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ResetRequest() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool S() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void SelectPath(string path) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> SendRequestBodyAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public Task R(string name, bool value) {
+			RequestJson.Boolean(name, value);
+			return Task.FromResult(0);
+		}
+		public string ReadStringValue() { return I(); }
+		public void ResetJsonWriter() { RequestJson.Reset(); }
+		public void ResetRequest() { ResetRequestState(); }
+		/// <summary>The selected JSON value is true.</summary>
+		public new bool S() { return StringUtil2.my(I(), "true"); }
+		public void SelectPath(string path) { ResponseJson.cY(path); }
+		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
-		public bool ShouldReadBody() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task StartAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void v(string path) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task WriteStringPropertyAsync(string name, object value) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>A body is read for every request but HEAD.</summary>
+		public bool ShouldReadBody() { return GetState() != 3; }
+		public Task StartAsync() { return ConnectAsync(); }
+		public void v(string path) { SelectPath(path); }
+		public Task WriteStringPropertyAsync(string name, object value) { return i(name, value == null ? "" : value.ToString()); }
 		/// <summary>The number value at the selected JSON path.</summary>
-		public long Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public long Z() {
+			long value;
+			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
+		}
 	}
 
-	/// <summary>Base of the XML service clients (Azure Blob, Azure File).</summary>
+	/// <summary>Base of the XML service clients (Azure Blob, Azure File): requests with a body, and the response XML
+	/// selected by path ("/EnumerationResults/Blobs", the i-th child as "/PageList" with index i).</summary>
 	internal abstract class XmlResponseBase : TransferBase {
+		private System.Xml.XmlDocument responseXml;
+		private System.Xml.XmlNode selected;
+		private string lastRequestText = "";
+
 		protected XmlResponseBase(object owner, object config) : base(owner, config) {
 		}
 
-		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task ReportErrorAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal override Task SendBodyAsync(TextBuffer2 body) { throw new NotImplementedException(); } // body: part AH (issue 17)
-
-		protected internal virtual void CheckServerError() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task CreateBlobAsync() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual string GetLastRequestText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public virtual void SetLastRequestText(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		protected internal virtual void ResetRequest() { throw new NotImplementedException(); } // body: part AH (issue 17)
-
-		public int C() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
-		public Task<bool> C(string path, TextBuffer2 value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GB(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public int GetNodeCount() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetNodeText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void GN(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool HasResponseText() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void ih(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LW(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void LX(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string q() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string value) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, int value, string defaultValue) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public void U(string name, string value, TextBuffer2 target) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string Z() { throw new NotImplementedException(); } // body: part AH (issue 17)
-	}
-
-	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests.</summary>
-	internal sealed class OAuthAuthorizer {
-		public OAuthAuthorizer(object owner, object config, TransferBase client) {
-			// body: part AH (issue 17)
+		/// <summary>One request: URL, body bytes (length -1: all), then the send with the error and body steps.</summary>
+		protected internal override async Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) {
+			if (data == null) data = CharsetHolder.awa;
+			if (length < 0 || length > data.Length) length = data.Length;
+			byte[] body = new byte[length];
+			Buffer.BlockCopy(data, 0, body, 0, length);
+			LW(command);
+			LF(body);
+			await SendWithRetryAsync(expectedCode, flag);
+		}
+		/// <summary>An error response: the service's error header first (CheckServerError), then the XML Code and Message.</summary>
+		protected internal override Task ReportErrorAsync(TextBuffer2 body) {
+			CheckServerError();
+			string message = body.K();
+			try {
+				Load(message);
+				System.Xml.XmlNode code = responseXml.SelectSingleNode("/Error/Code");
+				System.Xml.XmlNode text = responseXml.SelectSingleNode("/Error/Message");
+				if (code != null) message = "[" + code.InnerText + "]" + (text == null ? "" : ": " + text.InnerText);
+			} catch (System.Xml.XmlException) {
+			}
+			throw new ApiException(600, "Server Error " + message);
+		}
+		/// <summary>An XML response body goes into the reader; any other body leaves it empty.</summary>
+		protected internal override Task SendBodyAsync(TextBuffer2 body) {
+			string text = body.K().Trim();
+			responseXml = null;
+			selected = null;
+			if (text.StartsWith("<", StringComparison.Ordinal)) Load(text);
+			return Task.FromResult(0);
 		}
 
-		/// <summary>Sets the client id, secret and token URL.</summary>
-		public void g(string clientId, string clientSecret, string url) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetAuthorizationValue() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public string GetUserId() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public OAuthConfig H() { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public bool IsExpired() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		private void Load(string text) {
+			System.Xml.XmlDocument document = new System.Xml.XmlDocument();
+			document.LoadXml(text);
+			responseXml = document;
+			selected = document.DocumentElement;
+		}
+
+		/// <summary>A response that is not 2xx is an error of the server (the XML clients check their error header first).</summary>
+		protected internal virtual void CheckServerError() {
+			string code = ParseStatusCode(GetStatusLine());
+			if (!code.StartsWith("2", StringComparison.Ordinal)) throw new ApiException(600, "Server Error: " + GetStatusLine());
+		}
+		/// <summary>Creates the resource at the current URL (PUT with no body).</summary>
+		protected internal virtual Task CreateBlobAsync() { return SendCommandAsync(GetRequestUrl(), 5, ""); }
+		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
+		public virtual string GetLastRequestText() { return lastRequestText; }
+		public virtual void SetLastRequestText(string value) { lastRequestText = value ?? ""; }
+		protected internal virtual void ResetRequest() {
+			ResetRequestState();
+			responseXml = null;
+			selected = null;
+		}
+
+		/// <summary>The number of child elements of the selected node.</summary>
+		public int C() {
+			int count = 0;
+			if (selected != null) foreach (System.Xml.XmlNode child in selected.ChildNodes) if (child.NodeType == System.Xml.XmlNodeType.Element) count++;
+			return count;
+		}
+		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
+		public Task<bool> C(string path, TextBuffer2 value) {
+			System.Xml.XmlNode node = Find(path);
+			if (node == null) return Task.FromResult(false);
+			selected = node;
+			value.S(node.InnerText);
+			return Task.FromResult(true);
+		}
+		public new void GB(string value) { base.GB(value); }
+		public int GetNodeCount() { return C(); }
+		public string GetNodeText() { return selected == null ? "" : selected.InnerText; }
+		/// <summary>The Content-Type of the request body.</summary>
+		public void GN(string value) { LX(value); }
+		public bool HasResponseText() { return responseXml != null; }
+		public new void ih(string value) { base.ih(value); }
+		public new void LW(string value) { base.LW(value); }
+		public new void LX(string value) { base.LX(value); }
+		/// <summary>The selected element's name.</summary>
+		public string q() { return selected == null ? "" : selected.LocalName; }
+		/// <summary>Selects the node at a path; error 102 when there is none.</summary>
+		public void U(string value) { Select(value); }
+		/// <summary>Selects sub under the index-th (1-based) child of path.</summary>
+		public void U(string name, int value, string defaultValue) { Select(name + "/*[" + value + "]" + defaultValue); }
+		/// <summary>Reads the text at path + sub into target ("" when absent).</summary>
+		public void U(string name, string value, TextBuffer2 target) {
+			System.Xml.XmlNode node = Find(name + value);
+			target.S(node == null ? "" : node.InnerText);
+		}
+		/// <summary>Selects the index-th (1-based) child of path.</summary>
+		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }
+		/// <summary>The selected node's text.</summary>
+		public string Z() { return GetNodeText(); }
+
+		private void Select(string path) {
+			System.Xml.XmlNode node = Find(path);
+			if (node == null) throw new ApiException(102, "XPath not found: " + path + ".");
+			selected = node;
+		}
+		private System.Xml.XmlNode Find(string path) {
+			if (responseXml == null || string.IsNullOrEmpty(path)) return null;
+			try {
+				return responseXml.SelectSingleNode(path.Replace("/[", "/*["));
+			} catch (System.Xml.XPath.XPathException) {
+				return null;
+			}
+		}
+	}
+
+	/// <summary>OAuth state of a service client: token, expiry, refresh and the OAuth config requests. The token
+	/// exchange runs through an OAuthClient (authorization code, refresh token, client credentials ...).</summary>
+	internal sealed class OAuthAuthorizer {
+		private readonly OAuthClient client;
+		private readonly TransferBase owner;
+		private readonly OAuthConfig config = new OAuthConfig();
+		private bool automaticRefresh = true;
+		private long obtainedAt;
+
+		public OAuthAuthorizer(object owner, object config, TransferBase client) {
+			this.owner = client;
+			this.client = new OAuthClient(owner, config);
+		}
+
+		/// <summary>Sets the service's authorization URL, token URL and scope.</summary>
+		public void g(string authUrl, string tokenUrl, string scope) {
+			client.SetServerAuthUrl(authUrl);
+			client.SetServerTokenUrl(tokenUrl);
+			client.SetAuthorizationScope(scope);
+		}
+		/// <summary>The Authorization header value ("" without a token).</summary>
+		public string GetAuthorizationValue() {
+			string token = client.GetAccessToken();
+			return token.Length == 0 ? "" : "Bearer " + token;
+		}
+		/// <summary>The user (client id) the token was issued to.</summary>
+		public string GetUserId() { return client.GetClientId(); }
+		/// <summary>The OAuth settings and tokens, for the public component.</summary>
+		public OAuthConfig H() {
+			config.ClientId = client.GetClientId();
+			config.ClientSecret = client.GetClientSecret();
+			config.ServerAuthUrl = client.GetServerAuthUrl();
+			config.ServerTokenUrl = client.GetServerTokenUrl();
+			config.AuthorizationScope = client.GetAuthorizationScope();
+			config.ReturnUrl = client.GetReturnUrl();
+			config.GrantType = client.GetGrantType();
+			config.ClientProfile = client.GetClientProfile();
+			config.AccessToken = client.GetAccessToken();
+			config.RefreshToken = client.GetRefreshToken();
+			config.ExpiresIn = client.GetAccessTokenExpiration();
+			config.AutomaticRefresh = automaticRefresh;
+			return config;
+		}
+		/// <summary>True when the token's lifetime is known and has passed (refresh at 90% of it).</summary>
+		public bool IsExpired() {
+			long lifetime = client.GetAccessTokenExpiration();
+			if (client.GetAccessToken().Length == 0) return true;
+			if (lifetime <= 0 || obtainedAt == 0) return false;
+			return MonotonicClock.v() >= obtainedAt + lifetime * 900;
+		}
 		/// <summary>The token is still valid (ItemSyncClient refreshes when it is not).</summary>
 		public bool I() { return !IsExpired(); }
-		public bool IsEnabled() { throw new NotImplementedException(); } // body: part AH (issue 17)
+		/// <summary>OAuth is in use: a token, or a client that can get one, and automatic refresh on.</summary>
+		public bool IsEnabled() {
+			return automaticRefresh && (client.GetAccessToken().Length > 0 || client.GetRefreshToken().Length > 0 || client.GetClientId().Length > 0);
+		}
 		public bool x() { return IsEnabled(); }
 		/// <summary>The authorization value (the callers use it where the others call GetAuthorizationValue).</summary>
 		public string M() { return GetAuthorizationValue(); }
 		/// <summary>True when the config request is one of the OAuth settings.</summary>
-		public bool r(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task<string> p(CommandRequest request) { throw new NotImplementedException(); } // body: part AH (issue 17)
-		public Task RefreshAsync(bool force) { throw new NotImplementedException(); } // body: part AH (issue 17)
+		public bool r(CommandRequest request) { return request.n().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
+		/// <summary>An OAuth setting: the client's own names, the rest handed to the OAuth client without the prefix.</summary>
+		public async Task<string> p(CommandRequest request) {
+			string name = request.n();
+			bool query = request.a();
+			string value = request.U();
+			switch (name.ToLowerInvariant()) {
+				case "oauthclientid": if (query) return client.GetClientId(); client.SetClientId(value); return "";
+				case "oauthclientsecret": if (query) return client.GetClientSecret(); client.SetClientSecret(value); return "";
+				case "oauthserverauthurl": if (query) return client.GetServerAuthUrl(); client.SetServerAuthUrl(value); return "";
+				case "oauthservertokenurl": if (query) return client.GetServerTokenUrl(); client.SetServerTokenUrl(value); return "";
+				case "oauthauthorizationscope": if (query) return client.GetAuthorizationScope(); client.SetAuthorizationScope(value); return "";
+				case "oauthreturnurl": if (query) return client.GetReturnUrl(); client.SetReturnUrl(value); return "";
+				case "oauthauthorizationcode": if (query) return client.GetAuthorizationCode(); client.SetAuthorizationCode(value); return "";
+				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.v(); return "";
+				case "oauthrefreshtoken": if (query) return client.GetRefreshToken(); client.SetRefreshToken(value); return "";
+				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.J()); return "";
+				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.J()); return "";
+				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.T(); return "";
+				case "loglevel": return await client.J(name + (query ? "" : "=" + value));
+			}
+			string inner = name.Substring(5);
+			return await client.J(query ? inner : inner + "=" + value);
+		}
+		/// <summary>Gets a token (refresh token, authorization code or the grant of the client's profile) when
+		/// there is none, it has expired, or force is set.</summary>
+		public async Task RefreshAsync(bool force) {
+			if (!force && !IsExpired()) return;
+			if (force && client.GetRefreshToken().Length > 0) client.SetAccessToken("");
+			await client.GetAuthorizationAsync();
+			obtainedAt = MonotonicClock.v();
+		}
 		public Task v(bool force) { return RefreshAsync(force); }
 	}
 }

@@ -19,6 +19,7 @@ namespace CloudStorage {
 		public static void i(object obj) { Signal(obj); }
 		/// <summary>The synchronization context of the calling thread (null on a pool thread).</summary>
 		public static object i() { return SynchronizationContext.Current; }
+		public static object GetCurrent() { return i(); }
 		public static object D(Hashtable table, object key) { return table[key]; }
 		public static void j(Hashtable table, object key, object value) { table[key] = value; }
 		public static void Put(Hashtable table, string key, string value) { table[key] = value; }

@@ -10,7 +10,7 @@ namespace CloudStorage
         /// value as text; otherwise it is a write and returns "". Names not matched here go on to
         /// the general handler qL, or to fqg for the HTTP/3 TLS names.
         /// </summary>
-        async System.Threading.Tasks.Task<string> G(CommandRequest v)
+        private async System.Threading.Tasks.Task<string> HttpOptionAsync(CommandRequest v)
         {
 			if (v.H("UsePlatformHTTPClient"))
 			{
@@ -34,7 +34,7 @@ namespace CloudStorage
 			{
 				if (v.a())
 				{
-					 return this.eJ().ToString();
+					 return this.fos.ToString();
 				}
 				this.iL(v.T());
 				return "";
@@ -699,9 +699,9 @@ namespace CloudStorage
 			{
 				if (v.a())
 				{
-					 return this.f.ToString();
+					 return this.calculateAuthorization.ToString();
 				}
-				this.f = v.T();
+				this.calculateAuthorization = v.T();
 				return "";
 			}
 			else if (v.H("InBufferSize"))
