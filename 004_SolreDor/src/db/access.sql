@@ -7,8 +7,8 @@ CREATE TABLE DocType (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, S
   SaveToDITClouds BIT DEFAULT 0, WatchDITC BIT DEFAULT 0, EmailFile BIT DEFAULT 0, QAConfidence INTEGER DEFAULT 0,
   SplitCount INTEGER DEFAULT 0, AnchorString TEXT, AnchorLeft INTEGER, AnchorTop INTEGER, AnchorX INTEGER,
   AnchorY INTEGER, AnchorWidth INTEGER, AnchorHeight INTEGER);
--- The Composer's own document type, which its main window loads at start.
-INSERT INTO DocType (DocClassName) VALUES ('Composer');
+-- The Composer's own document type, which its main window loads at start; its texts are empty, as a saved type's.
+INSERT INTO DocType (DocClassName, SampleFile, SourceFolder, DestinationFolder) VALUES ('Composer', '', '', '');
 CREATE TABLE DocTypeZones (ID INTEGER PRIMARY KEY AUTOINCREMENT, DocClassName TEXT, ZoneNumber INTEGER,
   FieldName TEXT, ZoneLocation TEXT, RegexRule TEXT, OCRChars TEXT, OCRRegion TEXT, Page INTEGER);
 CREATE TABLE PrivacyScripts (ID INTEGER PRIMARY KEY AUTOINCREMENT, PatternName TEXT, WorkflowName TEXT,
