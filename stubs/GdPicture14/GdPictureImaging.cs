@@ -119,9 +119,11 @@ namespace GdPicture14
         // ---- drawing ----
         public GdPictureStatus DrawRectangle(int id, int left, int top, int width, int height, int penWidth, Color color) =>
             Pix(id, b => { using (var g = Graphics.FromImage(b)) using (var pen = new Pen(color, penWidth)) g.DrawRectangle(pen, left, top, width, height); return b; });
+        // libgdiplus lays text out through pango, which crashes when two threads (the batch workers) draw text at once
+        static readonly object TextLock = new object();
         public GdPictureStatus DrawText(int id, string text, int x, int y, int fontSize, FontStyle style, Color color, string fontName, bool antiAlias) => Pix(id, b =>
         {
-            using (var g = Graphics.FromImage(b)) using (var f = new Font(fontName, fontSize, style, GraphicsUnit.Pixel)) using (var br = new SolidBrush(color))
+            lock (TextLock) using (var g = Graphics.FromImage(b)) using (var f = new Font(fontName, fontSize, style, GraphicsUnit.Pixel)) using (var br = new SolidBrush(color))
             { g.TextRenderingHint = antiAlias ? System.Drawing.Text.TextRenderingHint.AntiAlias : System.Drawing.Text.TextRenderingHint.SingleBitPerPixelGridFit; g.DrawString(text, f, br, x, y); }
             return b;
         });
