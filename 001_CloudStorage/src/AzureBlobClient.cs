@@ -49,7 +49,7 @@ namespace CloudStorage {
 
     /// <summary>AccessPolicies, Blobs, Blocks, Containers, Metadata.</summary>
     public new ObjectList2 H() { return GetSignedIdentifiers(); }
-    public ObjectList2 p() { return GetMetadata(); }
+    public new ObjectList2 p() { return GetMetadata(); }
     public new ObjectList2 I() { return GetBlockList(); }
     public ObjectList2 mg() { return GetTags(); }
     public ObjectList2 mj() { return GetRequestHeaders(); }

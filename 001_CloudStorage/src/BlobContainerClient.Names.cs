@@ -80,7 +80,7 @@ namespace CloudStorage {
     private void fd() { WriteMetadataHeaders(); }
     private void pZ(string url) { base.LW(url); }
     private void pN(string authorization) { base.GB(authorization); }
-    private Task h(string blobName, string snapshotId, RequestContext blob) { return GetBlobPropertiesAsync(blobName, snapshotId, blob); }
+    private new Task h(string blobName, string snapshotId, RequestContext blob) { return GetBlobPropertiesAsync(blobName, snapshotId, blob); }
     private new Task p(string blobName, string sourceName) { return UploadBlockBlobAsync(blobName, sourceName); }
     private Task f(string id, int blockListType) { return AddBlockListEntryAsync(id, blockListType); }
     private Task ExecuteRequestAsync(string url, bool forceWrite) { return D(url, forceWrite); }

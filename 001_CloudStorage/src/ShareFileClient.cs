@@ -29,7 +29,7 @@ namespace CloudStorage {
     public string r() { return GetAuthorizeUrl(); }
     public new void e(string value) { SetAuthorizeUrl(value); }
     /// <summary>CreateLinkOptions, CreatePermissionOptions.</summary>
-    public LinkOptionsData p() { return GetAccountInfo(); }
+    public new LinkOptionsData p() { return GetAccountInfo(); }
     public void J(LinkOptionsData value) { SetAccountInfo(value ?? new LinkOptionsData()); }
     public new PermissionOptionsData C() { return GetSessionInfo(); }
     public void p(PermissionOptionsData value) { SetSessionInfo(value ?? new PermissionOptionsData()); }
@@ -43,7 +43,7 @@ namespace CloudStorage {
     public new ObjectList2 K() { return GetItemList(); }
     /// <summary>OAuth, Proxy.</summary>
     public OAuthConfig pJ() { return GetConnectionInfo(); }
-    public ProxyData eo() { return GetProxyInfo(); }
+    public new ProxyData eo() { return GetProxyInfo(); }
     public void LT(ProxyData value) { SetProxyInfo(value); }
   }
 }
