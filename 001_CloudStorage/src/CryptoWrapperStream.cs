@@ -7,12 +7,12 @@ namespace CloudStorage {
 	/// block. The caller's stream is left open.</summary>
 	internal sealed class CryptoWrapperStream : IAuthMethod {
 		private readonly IAuthMethod target;
-		private readonly CryptoStream crypto;
+		private readonly System.Security.Cryptography.CryptoStream crypto;
 		private bool finished;
 
 		public CryptoWrapperStream(IAuthMethod target, ICryptoTransform transform) {
 			this.target = target;
-			crypto = new CryptoStream(target, transform, CryptoStreamMode.Write);
+			crypto = new System.Security.Cryptography.CryptoStream(target, transform, CryptoStreamMode.Write);
 		}
 
 		public override bool CanRead { get { return false; } }

@@ -43,7 +43,7 @@ namespace CloudStorage
 		private long idleTimeoutMs = -1L;
 		private long lastAckElicitingTicks = -1L;
 		private long lastActivity = -1L;
-		private int version = CharsetHolder.awa;
+		private int version = ConnectionBase3.awa;
 		private long initialMaxData = 524288L;
 		private long maxReceiveWindow = 15728640L;
 		private long initialStreamWindow = 524288L;
@@ -1843,7 +1843,7 @@ namespace CloudStorage
 			idleTimeoutMs = -1L;
 			lastAckElicitingTicks = -1L;
 			lastActivity = -1L;
-			version = CharsetHolder.awa;
+			version = ConnectionBase3.awa;
 			initialCrypto.T();
 			handshakeCrypto.T();
 			pendingHandshakePackets.Clear();

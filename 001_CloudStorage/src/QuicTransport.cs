@@ -6,17 +6,18 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>
 	/// The QUIC transport parameters of one side (RFC 9000, section 18): idle timeout (H, ms), connection data limit
-	/// (f), stream data limit (L), bidirectional and unidirectional stream limits (n, i), ACK delay (O, ms) and the
-	/// initial source connection id (hos); Encode and Decode give their TLS extension form (a peer's L is its limit
-	/// for the streams this side opens, initial_max_stream_data_bidi_remote).
+	/// (f), bidirectional and unidirectional stream limits (n, L), ACK delay exponent (i), max ACK delay (O, ms),
+	/// the initial data limit of each stream (StreamData) and the initial source connection id (hos); Encode and
+	/// Decode give their TLS extension form.
 	/// </summary>
 	internal sealed class TransportParameters {
 		public int H = 30000;
 		public long f = 1048576;
-		public long L = 262144;
+		public long L = 100;
 		public int n = 100;
-		public int i = 100;
+		public int i = 3;
 		public int O = 25;
+		public long StreamData = 262144;
 		public byte[] hos = new byte[0];
 
 		/// <summary>The quic_transport_parameters extension value.</summary>
@@ -24,20 +25,22 @@ namespace CloudStorage {
 			PacketBuffer2 output = new PacketBuffer2();
 			Put(output, 0x01, H);
 			Put(output, 0x04, f);
-			Put(output, 0x05, L);
-			Put(output, 0x06, L);
-			Put(output, 0x07, L);
+			Put(output, 0x05, StreamData);
+			Put(output, 0x06, StreamData);
+			Put(output, 0x07, StreamData);
 			Put(output, 0x08, n);
-			Put(output, 0x09, i);
+			Put(output, 0x09, L);
+			Put(output, 0x0a, i);
 			Put(output, 0x0b, O);
 			output.WriteVarInt(0x0f);
 			output.WriteBytesWithLength(hos);
 			return output.l();
 		}
 
-		/// <summary>Reads the peer's quic_transport_parameters extension value.</summary>
+		/// <summary>Reads the peer's quic_transport_parameters extension value (absent ones are 0, as RFC 9000 says,
+		/// but the ACK delay exponent 3 and max ACK delay 25).</summary>
 		public static TransportParameters Decode(byte[] data) {
-			TransportParameters result = new TransportParameters();
+			TransportParameters result = new TransportParameters { H = 0, f = 0, L = 0, n = 0, StreamData = 0 };
 			PacketBuffer2 input = new PacketBuffer2(data);
 			while (input.a() > 0) {
 				long id = input.ReadVarInt();
@@ -47,14 +50,20 @@ namespace CloudStorage {
 				switch (id) {
 					case 0x01: result.H = (int)field.ReadVarInt(); break;
 					case 0x04: result.f = field.ReadVarInt(); break;
-					case 0x06: result.L = field.ReadVarInt(); break;
+					// initial_max_stream_data_bidi_remote: the peer's limit for the streams this side opens.
+					case 0x06: result.StreamData = field.ReadVarInt(); break;
 					case 0x08: result.n = (int)field.ReadVarInt(); break;
-					case 0x09: result.i = (int)field.ReadVarInt(); break;
+					case 0x09: result.L = field.ReadVarInt(); break;
+					case 0x0a: result.i = (int)field.ReadVarInt(); break;
 					case 0x0b: result.O = (int)field.ReadVarInt(); break;
 					case 0x0f: result.hos = value; break;
 				}
 			}
 			return result;
+		}
+
+		public override string ToString() {
+			return "IdleTimeout: " + H + ", MaxData: " + f + ", MaxStreamData: " + StreamData + ", MaxStreamsBidi: " + n + ", MaxStreamsUni: " + L + ", AckDelayExponent: " + i + ", MaxAckDelay: " + O;
 		}
 
 		private static void Put(PacketBuffer2 output, int id, long value) {

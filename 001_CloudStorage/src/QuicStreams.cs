@@ -1,0 +1,414 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	/// <summary>
+	/// Flow control of one stream (RFC 9000, section 4): the peer's limit for what this side sends (H sets it,
+	/// ui is the credit left, b/U report a block once) and the limit this side gives the peer (uB counts what came
+	/// in, x says the window is due for an update, uR moves it on). A stream's counts also go to the connection's.
+	/// </summary>
+	internal class FlowController {
+		protected readonly QuicConnection connection;
+		private readonly FlowController parent;
+		protected long sendLimit;
+		protected long sent;
+		private long blockedAt = -1;
+		private bool blockedReported = true;
+		protected long receiveLimit;
+		protected long received;
+		protected long window;
+		private readonly long maxWindow;
+
+		public FlowController(QuicConnection connection, FlowController parent, long sendLimit, long window, long maxWindow) {
+			this.connection = connection;
+			this.parent = parent;
+			this.sendLimit = sendLimit;
+			this.window = window;
+			this.maxWindow = maxWindow;
+			receiveLimit = window;
+		}
+
+		/// <summary>The peer raised its limit (MAX_DATA, MAX_STREAM_DATA, transport parameters).</summary>
+		public void H(long limit) {
+			if (limit > sendLimit) {
+				sendLimit = limit;
+				if (connection.ShouldLogFlowControl()) connection.LogDebug("[Flow Control] Send limit raised to " + limit);
+			}
+		}
+
+		/// <summary>The send credit left (the connection's too, for a stream).</summary>
+		public long ui() {
+			long credit = Math.Max(0L, sendLimit - sent);
+			return parent == null ? credit : Math.Min(credit, parent.ui());
+		}
+
+		/// <summary>Counts bytes sent.</summary>
+		public void Consume(long count) {
+			sent += count;
+			if (parent != null) parent.Consume(count);
+			if (sendLimit - sent <= 0 && blockedAt != sendLimit) {
+				blockedAt = sendLimit;
+				blockedReported = false;
+			}
+		}
+
+		/// <summary>True once for each limit that sending ran into (a BLOCKED frame is due).</summary>
+		public bool b() {
+			if (blockedReported) return false;
+			blockedReported = true;
+			return true;
+		}
+		/// <summary>The limit that sending is blocked at.</summary>
+		public long U() { return sendLimit; }
+
+		/// <summary>Counts bytes received.</summary>
+		public void uB(long count) {
+			received += count;
+			if (parent != null) parent.uB(count);
+		}
+
+		/// <summary>True when half the window given to the peer is used.</summary>
+		public bool x() { return receiveLimit - received < window / 2; }
+
+		/// <summary>Gives the peer a new window from what has come in (doubling the window up to its maximum).</summary>
+		public long uR() {
+			if (window * 2 <= maxWindow) window *= 2;
+			receiveLimit = received + window;
+			if (connection.ShouldLogFlowControl()) connection.LogDebug("[Flow Control] Receive limit moved to " + receiveLimit);
+			return receiveLimit;
+		}
+	}
+
+	/// <summary>The connection's flow control (MAX_DATA, DATA_BLOCKED).</summary>
+	internal sealed class ConnectionFlowController : FlowController {
+		public ConnectionFlowController(QuicConnection connection, long initialMaxData, long maxReceiveWindow)
+			: base(connection, null, 0, initialMaxData, maxReceiveWindow) {
+		}
+		/// <summary>True when the window given to the peer is due for an update.</summary>
+		public bool T() { return x(); }
+	}
+
+	/// <summary>
+	/// Congestion control (RFC 9002, section 7: NewReno): the bytes in flight against the congestion window.
+	/// J counts a sent packet, C acknowledged ones (window growth), r lost ones (window halved once per
+	/// recovery period), e discarded ones; p is the window left.
+	/// </summary>
+	internal sealed class LossDetector {
+		private const int MaxDatagramSize = 1200;
+		private readonly QuicConnection connection;
+		private long congestionWindow = 10 * MaxDatagramSize;
+		private long slowStartThreshold = long.MaxValue;
+		private long bytesInFlight;
+		private long recoveryStart;
+
+		public LossDetector(QuicConnection connection) { this.connection = connection; }
+
+		public long p() { return congestionWindow - bytesInFlight; }
+
+		public void J(int size) { bytesInFlight += size; }
+
+		public void C(ObjectList2 acked) {
+			for (int i = 0; i < acked.Count; i++) {
+				SentPacketInfo info = (SentPacketInfo)acked[i];
+				if (!info.j) continue;
+				bytesInFlight = Math.Max(0, bytesInFlight - info.m);
+				if (info.l <= recoveryStart) continue;
+				if (congestionWindow < slowStartThreshold) congestionWindow += info.m;
+				else congestionWindow += MaxDatagramSize * info.m / congestionWindow;
+			}
+			Log("acked");
+		}
+
+		public void r(ObjectList2 lost) {
+			long latest = 0;
+			for (int i = 0; i < lost.Count; i++) {
+				SentPacketInfo info = (SentPacketInfo)lost[i];
+				if (!info.j) continue;
+				bytesInFlight = Math.Max(0, bytesInFlight - info.m);
+				latest = Math.Max(latest, info.l);
+			}
+			if (latest > recoveryStart) {
+				recoveryStart = MonotonicClock.v();
+				congestionWindow = Math.Max(congestionWindow / 2, 2 * MaxDatagramSize);
+				slowStartThreshold = congestionWindow;
+			}
+			Log("lost");
+		}
+
+		public void e(ObjectList2 discarded) {
+			for (int i = 0; i < discarded.Count; i++) {
+				SentPacketInfo info = (SentPacketInfo)discarded[i];
+				if (info.j) bytesInFlight = Math.Max(0, bytesInFlight - info.m);
+			}
+		}
+
+		private void Log(string reason) {
+			if (connection.ShouldLogCongestion()) connection.LogDebug("[Congestion Control] Packets " + reason + ": CWND(" + congestionWindow + "), BytesInFlight(" + bytesInFlight + "), SSThresh(" + slowStartThreshold + ")");
+		}
+	}
+
+	/// <summary>
+	/// One QUIC stream: the data this side sends (queued by C, cut into STREAM frames by T, handed back when
+	/// lost, r), the data that comes in (e, in order) and its closing (RESET_STREAM, STOP_SENDING, FIN).
+	/// </summary>
+	internal sealed class QuicStream {
+		private const int SendBufferSize = 1048576;
+		private readonly long id;
+		private readonly QuicConnection connection;
+		private readonly FlowController flow;
+		private readonly MemoryStream unsent = new MemoryStream();
+		private long sendOffset;
+		private bool finQueued, finSent, finAcked;
+		private long ackedBytes;
+		private readonly List<StreamFrame2> lost = new List<StreamFrame2>();
+		private int lastAccepted;
+		private bool resetting;
+		private long resetCode;
+		private long receiveOffset;
+		private long finalSize = -1;
+		private bool receiveClosed;
+		private readonly SortedDictionary<long, byte[]> outOfOrder = new SortedDictionary<long, byte[]>();
+
+		public QuicStream(long id, QuicConnection connection, ConnectionFlowController connectionFlow) {
+			this.id = id;
+			this.connection = connection;
+			TransportParameters peer = connection.GetPeerParameters();
+			flow = new FlowController(connection, connectionFlow, peer == null ? 0 : peer.StreamData, connection.GetStreamWindow(), connection.GetMaxWindow());
+			// A unidirectional stream opened by this side receives nothing; one opened by the peer sends nothing.
+			if (IsUnidirectional()) {
+				if (IsLocal()) receiveClosed = true;
+				else finSent = finAcked = true;
+			}
+		}
+
+		public long W() { return id; }
+		public FlowController D() { return flow; }
+		private bool IsUnidirectional() { return (id & 2) != 0; }
+		private bool IsLocal() { return (id & 1) == (connection.IsClient() ? 0 : 1); }
+
+		/// <summary>The state: 1 when the sending side is done, 2 when the receiving side is, 3 when both are.</summary>
+		public int U() { return (finSent || resetting ? 1 : 0) | (receiveClosed ? 2 : 0); }
+
+		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. r() is the count taken.</summary>
+		public void C(byte[] data, int offset, int length, bool fin) {
+			if (finQueued || resetting) throw new ApiException(202, "The stream " + id + " is closed for sending.");
+			int room = SendBufferSize - (int)unsent.Length;
+			if (room <= 0 && length > 0) {
+				lastAccepted = 0;
+				throw new ApiException(135, "Operation would block.");
+			}
+			lastAccepted = Math.Min(room, length);
+			unsent.Write(data, offset, lastAccepted);
+			if (fin && lastAccepted == length) finQueued = true;
+		}
+		public int r() { return lastAccepted; }
+
+		/// <summary>Closes the sending side with an error code (RESET_STREAM).</summary>
+		public void C(long errorCode) {
+			resetting = true;
+			resetCode = errorCode;
+		}
+
+		/// <summary>True while the sending side can still be reset.</summary>
+		public bool GY() { return !resetting && !finAcked; }
+		/// <summary>True when the stream is being reset.</summary>
+		public bool F() { return resetting; }
+		/// <summary>True while queued data waits to be sent.</summary>
+		public bool GT() { return unsent.Length > 0 || lost.Count > 0; }
+		/// <summary>True when there is send buffer room.</summary>
+		public bool Z() { return unsent.Length < SendBufferSize; }
+		/// <summary>True while something (data or the FIN) is left to send.</summary>
+		public bool Y() { return GT() || (finQueued && !finSent); }
+
+		/// <summary>The next STREAM frame that fits in room bytes: lost data first, then new data within flow credit.</summary>
+		public StreamFrame2 T(int room) {
+			if (resetting) return null;
+			if (lost.Count > 0) {
+				StreamFrame2 again = lost[0];
+				if (((Frame2)again).GetEncodedLength() > room) return null;
+				lost.RemoveAt(0);
+				return again;
+			}
+			int header = 1 + 8 + 8 + 4;
+			long credit = flow.ui();
+			int count = (int)Math.Min(Math.Min(unsent.Length, credit), Math.Max(0, room - header));
+			bool fin = finQueued && count == unsent.Length;
+			if (count == 0 && !(fin && !finSent)) return null;
+			byte[] pending = unsent.ToArray();
+			byte[] data = StringUtil2.U(pending, 0, count);
+			unsent.SetLength(0);
+			unsent.Write(pending, count, pending.Length - count);
+			StreamFrame2 frame = new StreamFrame2(id, sendOffset, count, data, fin);
+			sendOffset += count;
+			flow.Consume(count);
+			if (fin) finSent = true;
+			return frame;
+		}
+
+		/// <summary>The frames that close a stream being reset.</summary>
+		public ObjectList2 M() {
+			ObjectList2 closing = new ObjectList2();
+			closing.Add(new ResetStreamFrame2(id, resetCode, sendOffset));
+			return closing;
+		}
+
+		/// <summary>A STREAM frame of this stream was acknowledged.</summary>
+		public void H(StreamFrame2 frame) {
+			ackedBytes += frame.Data.Length;
+			if (frame.IsFinished()) finAcked = true;
+		}
+
+		/// <summary>A STREAM frame of this stream was lost: it is sent again.</summary>
+		public void r(StreamFrame2 frame) {
+			if (!resetting) lost.Add(frame);
+		}
+
+		/// <summary>The peer reset its sending side.</summary>
+		public void p(ResetStreamFrame2 reset) {
+			finalSize = reset.FinalSize;
+			receiveClosed = true;
+			outOfOrder.Clear();
+		}
+
+		/// <summary>The peer asked this side to stop sending: the stream is reset with its code.</summary>
+		public void K(StopSendingFrame2 stop) {
+			unsent.SetLength(0);
+			lost.Clear();
+			C(stop.AppErrorCode);
+		}
+
+		/// <summary>Takes a STREAM frame; gives the bytes that are now in order (null when none).</summary>
+		public byte[] e(StreamFrame2 frame) {
+			long offset = frame.StreamOffset < 0 ? 0 : frame.StreamOffset;
+			if (frame.IsFinished()) finalSize = offset + frame.Data.Length;
+			if (offset > receiveOffset) {
+				outOfOrder[offset] = frame.Data;
+				return null;
+			}
+			MemoryStream output = new MemoryStream();
+			Append(output, offset, frame.Data);
+			bool more = true;
+			while (more) {
+				more = false;
+				foreach (KeyValuePair<long, byte[]> entry in outOfOrder) {
+					if (entry.Key > receiveOffset) break;
+					outOfOrder.Remove(entry.Key);
+					Append(output, entry.Key, entry.Value);
+					more = true;
+					break;
+				}
+			}
+			if (finalSize >= 0 && receiveOffset >= finalSize) receiveClosed = true;
+			return output.Length == 0 ? null : output.ToArray();
+		}
+
+		private void Append(MemoryStream output, long offset, byte[] data) {
+			long skip = receiveOffset - offset;
+			if (skip >= data.Length) return;
+			output.Write(data, (int)skip, data.Length - (int)skip);
+			receiveOffset += data.Length - skip;
+		}
+	}
+
+	/// <summary>
+	/// The streams of a connection: opening (C, by this side, within the peer's MAX_STREAMS; l, by the peer,
+	/// within this side's), lookup (q), removal (I) and the stream limits of both sides.
+	/// </summary>
+	internal sealed class StreamManager {
+		private readonly QuicConnection connection;
+		private readonly Hashtable streams = new Hashtable();
+		private readonly ObjectList2 order = new ObjectList2();
+		private long peerBidiLimit = 0, peerUniLimit = 0;
+		private long localBidiLimit = 100, localUniLimit = 100;
+		private long openedBidi, openedUni;
+		private readonly long[] highestSeen = { -1, -1, -1, -1 };
+
+		public StreamManager(QuicConnection connection) { this.connection = connection; }
+
+		/// <summary>Opens a stream of this side (null when the peer's limit is reached).</summary>
+		public QuicStream C(bool bidirectional, bool isClient) {
+			long count = bidirectional ? openedBidi : openedUni;
+			if (count >= (bidirectional ? peerBidiLimit : peerUniLimit)) return null;
+			long streamId = count * 4 + (bidirectional ? 0 : 2) + (isClient ? 0 : 1);
+			if (bidirectional) openedBidi++; else openedUni++;
+			return Add(streamId);
+		}
+
+		/// <summary>Opens a stream that the peer started (null beyond this side's limit).</summary>
+		public QuicStream l(long streamId) {
+			long limit = (streamId & 2) == 0 ? localBidiLimit : localUniLimit;
+			if (streamId / 4 >= limit) return null;
+			QuicStream stream = Add(streamId);
+			connection.OnStreamCreated(streamId);
+			return stream;
+		}
+
+		private QuicStream Add(long streamId) {
+			QuicStream stream = new QuicStream(streamId, connection, connection.GetFlowController());
+			streams[streamId] = stream;
+			order.Add(stream);
+			int kind = (int)(streamId & 3);
+			if (streamId > highestSeen[kind]) highestSeen[kind] = streamId;
+			return stream;
+		}
+
+		public QuicStream q(long streamId) { return (QuicStream)streams[streamId]; }
+
+		/// <summary>True for a stream that existed and was removed.</summary>
+		public bool F(long streamId) { return streams[streamId] == null && streamId <= highestSeen[(int)(streamId & 3)]; }
+
+		public void I(long streamId) {
+			QuicStream stream = q(streamId);
+			if (stream == null) return;
+			streams.Remove(streamId);
+			for (int i = 0; i < order.Count; i++) {
+				if (order[i] == stream) { order.a(i); break; }
+			}
+		}
+
+		/// <summary>The open streams.</summary>
+		public ObjectList2 M() {
+			ObjectList2 list = new ObjectList2();
+			for (int i = 0; i < order.Count; i++) list.Add(order[i]);
+			return list;
+		}
+
+		/// <summary>Drops every stream (the connection closes).</summary>
+		public void x() {
+			streams.Clear();
+			order.Clear();
+		}
+
+		/// <summary>The peer's bidirectional limit (MAX_STREAMS 0x12).</summary>
+		public void x(long limit) { peerBidiLimit = limit; }
+		public long n() { return peerBidiLimit; }
+		/// <summary>The peer's unidirectional limit (MAX_STREAMS 0x13).</summary>
+		public void o(long limit) { peerUniLimit = limit; }
+		public long D() { return peerUniLimit; }
+		/// <summary>This side's limits for the streams the peer opens.</summary>
+		public void g(int limit) { localBidiLimit = limit; }
+		public void D(long limit) { localUniLimit = limit; }
+	}
+
+	/// <summary>How a server-side connection sends its datagrams (through its listener's socket).</summary>
+	internal sealed class ConnectionOptions {
+		private readonly Func<byte[], string, int, Task> send;
+		public ConnectionOptions(Func<byte[], string, int, Task> send) { this.send = send; }
+		public Task x(byte[] data, string host, int port) { return send(data, host, port); }
+	}
+}
+
+namespace CloudStorage {
+	internal sealed partial class SendManager {
+		/// <summary>The connection whose sent packets this tracks.</summary>
+		internal QuicConnection C;
+	}
+
+	internal sealed partial class ReceiveManager {
+		/// <summary>The connection whose received packets this acknowledges.</summary>
+		internal QuicConnection W;
+	}
+}
