@@ -6,10 +6,6 @@ namespace CloudStorage {
 	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call (part AH's list for part AB):
 	/// each one reaches a member ChatSession holds. Out of the build with HttpRequestSender; part AB may declare the
 	/// same names in its own files, and then they go from here (en, eo, eh, h went with part AB's commit 7452a10).
-	/// Still wanted from the session for HTTP: the events going to the session itself when it listens (FormUploader
-	/// implements IListener and hands them on to its owner: `bje = this as IListener ?? owner as IListener`), and a
-	/// byte-count receive mode (deliver at most n bytes, keep the rest for the next mode), which the body and chunk
-	/// reads switch to.
 	/// </summary>
 	internal partial class ChatSession {
 		/// <summary>The remote host and port of the next connect.</summary>
@@ -51,6 +47,30 @@ namespace CloudStorage {
 			receiveBuffer.Clear();
 			g(line);
 			return line;
+		}
+		/// <summary>The connection: its receive modes (yV receiving, yu byte count), a() waits for the writes, and
+		/// the queue streams send and pump through it.</summary>
+		internal ConnectionBase bgk { get { return connection; } }
+		/// <summary>Data in comes in the connection's receive buffer itself, of which bji bytes are valid.</summary>
+		internal bool mO;
+		/// <summary>The valid bytes of the last data in.</summary>
+		internal int bji;
+		/// <summary>The host that Negotiate (Kerberos) authenticates to ("": the server's host).</summary>
+		internal string bjj = "";
+		/// <summary>The system's proxy list ("host:port" or "http=host:port;https=host:port"): Windows' Internet
+		/// Settings when the proxy is on there, else empty.</summary>
+		internal string bjf {
+			get {
+				try {
+					using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Internet Settings")) {
+						if (key == null || !(key.GetValue("ProxyEnable") is int) || (int)key.GetValue("ProxyEnable") == 0) return "";
+						return key.GetValue("ProxyServer") as string ?? "";
+					}
+				}
+				catch (Exception) {
+					return "";
+				}
+			}
 		}
 		/// <summary>The error kept from the last operation.</summary>
 		public ApiException awo { get { return lastError as ApiException; } }

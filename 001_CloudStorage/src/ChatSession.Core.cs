@@ -21,7 +21,7 @@ namespace CloudStorage {
 			void Log(int level, string message, string logType);
 		}
 
-		private readonly SocketConnection connection;
+		private readonly ConnectionBase connection;
 		/// <summary>0 closed, 1 connecting, 2 connected, 3 closing.</summary>
 		private int connectionState;
 		private int connectMode;
@@ -143,6 +143,13 @@ namespace CloudStorage {
 		internal void OnTransportClosed(ApiException error) {
 			AsyncHelper.J(OnDisconnectedAsync(error ?? (lastError as ApiException)));
 			lastError = null;
+			events.Release();
+		}
+
+		/// <summary>Data in of which count bytes are valid (bji); the buffer may be longer when mO is set.</summary>
+		internal void DeliverData(byte[] data, int count) {
+			bji = count;
+			DeliverData(data);
 			events.Release();
 		}
 

@@ -17,7 +17,7 @@ namespace CloudStorage {
 	/// objects, signed with AWS Signature V4 by RequestSigner (the sync family's signer), XML answers. The endpoint is the
 	/// setting CloudStorageS3URL (environment variable, else appSettings key; path-style requests), else the service
 	/// provider's. Every request goes through SendAsync, the one place that talks HTTP.</summary>
-	internal sealed class S3RestClient : TransferBase {
+	internal sealed class S3RestClient : XmlResponseBase {
 		private readonly ICertificateHolder events;
 		private readonly ICloudClient tlsEvents;
 		private readonly RequestSigner signer;

@@ -6,10 +6,13 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>
 	/// The TCP connection under a ChatSession (part AB, issue 17): connects to a host and port, writes,
-	/// and reads in the background, handing what arrives to the session as raw blocks or, in line mode,
-	/// as lines without their terminator. Reading pauses while the session does not accept data.
+	/// and reads in the background, handing what arrives to the session as raw blocks, in line mode as
+	/// lines without their terminator, or in byte-count mode (yu) at most n bytes, keeping the rest for
+	/// the next mode. Reading pauses while the session does not accept data; what arrives while the
+	/// session is not receiving (yV) is kept until it is. HttpRequestSender's queue streams send and pump
+	/// through it (IConnection).
 	/// </summary>
-	internal sealed class SocketConnection {
+	internal sealed class ConnectionBase : IConnection {
 		private readonly ChatSession owner;
 		private string host = "";
 		private int port;
@@ -18,7 +21,13 @@ namespace CloudStorage {
 		private volatile bool acceptData = true;
 		private bool lineMode;
 		private byte[] lineTerminator = CharsetHolder.Empty;
-		private readonly ByteBuffer3 pendingLine = new ByteBuffer3();
+		private readonly object receiveLock = new object();
+		private byte[] held = new byte[4096];
+		private int heldCount;
+		private bool receiving = true;
+		private bool delivering;
+		private int byteLimit;
+		private bool limitReached;
 		private readonly SemaphoreSlim writeLock = new SemaphoreSlim(1, 1);
 		private int generation;
 		/// <summary>The local address and port to bind before connecting (empty and 0: any).</summary>
@@ -26,7 +35,7 @@ namespace CloudStorage {
 		public int LocalPort;
 		public bool KeepAlive;
 
-		public SocketConnection(ChatSession owner) { this.owner = owner; }
+		public ConnectionBase(ChatSession owner) { this.owner = owner; }
 
 		public Task SetHostAsync(string value) {
 			host = value ?? "";
@@ -50,10 +59,51 @@ namespace CloudStorage {
 		/// <summary>True while received bytes wait on the socket.</summary>
 		public bool IsBusy() { return stream != null && stream.DataAvailable; }
 
-		public void SetLineMode(bool value) { lineMode = value; }
+		public void SetLineMode(bool value) {
+			lineMode = value;
+			Pump();
+		}
 		public bool GetLineMode() { return lineMode; }
 		/// <summary>The line terminator; empty means CR LF or a bare LF.</summary>
-		public void SetLineTerminator(byte[] value) { lineTerminator = value ?? CharsetHolder.Empty; }
+		public void SetLineTerminator(byte[] value) {
+			lineTerminator = value ?? CharsetHolder.Empty;
+			Pump();
+		}
+
+		/// <summary>Receiving a reply: while off, what arrives is kept and handed on once it is on again.</summary>
+		public void yV(bool value) {
+			receiving = value;
+			Pump();
+		}
+
+		/// <summary>Byte-count mode (outside line mode): hands on at most count bytes in all, then keeps
+		/// what follows until the mode changes; 0 hands on everything.</summary>
+		public void yu(int count) {
+			byteLimit = count > 0 ? count : 0;
+			limitReached = false;
+			Pump();
+		}
+
+		/// <summary>Waits until the writes under way are out.</summary>
+		public async Task a() {
+			await writeLock.WaitAsync();
+			try {
+				NetworkStream target = stream;
+				if (target != null) await target.FlushAsync();
+			}
+			finally {
+				writeLock.Release();
+			}
+		}
+
+		/// <summary>IConnection: sends part of data (option 1 protocol text, 2 body data) and waits until it is out.</summary>
+		public void d(byte[] data, int offset, int count, int option) { AsyncHelper.J(WriteChunkAsync(data, offset, count, option)); }
+
+		/// <summary>IConnection: lets received data in again and hands on what was kept.</summary>
+		public void GG() {
+			acceptData = true;
+			Pump();
+		}
 		public byte[] GetLineTerminator() { return lineTerminator; }
 
 		public System.Net.IPEndPoint LocalEndPoint() { return client == null ? null : (System.Net.IPEndPoint)client.Client.LocalEndPoint; }
@@ -87,7 +137,10 @@ namespace CloudStorage {
 			}
 			client = connecting;
 			stream = client.GetStream();
-			pendingLine.x();
+			lock (receiveLock) {
+				heldCount = 0;
+				limitReached = false;
+			}
 			owner.OnTransportConnected(null);
 			Task reading = ReadLoopAsync(stream, current);
 		}
@@ -107,41 +160,89 @@ namespace CloudStorage {
 				if (current == generation && client != null) error = new ApiException(ex is System.IO.IOException && ex.InnerException is SocketException ? ((SocketException)ex.InnerException).ErrorCode : 102, ex.Message);
 			}
 			if (current == generation) {
-				if (lineMode && pendingLine.H() > 0) {
-					owner.DeliverData(pendingLine.M());
-					pendingLine.x();
+				lock (receiveLock) {
+					Pump();
+					if (heldCount > 0 && receiving && !limitReached) {
+						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
+						heldCount = 0;
+						owner.DeliverData(rest);
+					}
 				}
 				Close(error);
 			}
 		}
 
+		/// <summary>Keeps what arrived and hands on as much as the mode allows.</summary>
 		private void Deliver(byte[] buffer, int count) {
-			if (!lineMode) {
-				owner.DeliverData(StringUtil2.CopyOf(buffer, 0, count));
-				return;
+			lock (receiveLock) {
+				if (heldCount + count > held.Length) {
+					byte[] larger = new byte[Math.Max(held.Length * 2, heldCount + count)];
+					Buffer.BlockCopy(held, 0, larger, 0, heldCount);
+					held = larger;
+				}
+				Buffer.BlockCopy(buffer, 0, held, heldCount, count);
+				heldCount += count;
+				Pump();
 			}
-			for (int index = 0; index < count; index++) {
-				pendingLine.n(buffer[index]);
-				int length = pendingLine.H();
-				int cut = -1;
-				if (lineTerminator.Length > 0) {
-					if (length >= lineTerminator.Length && EndsWith(pendingLine, lineTerminator)) cut = length - lineTerminator.Length;
+		}
+
+		/// <summary>
+		/// Hands on kept bytes while the session receives: a line at a time in line mode, at most the
+		/// byte count in byte-count mode, else all of them. The session may change the mode while it
+		/// handles a delivery; the rest then goes out in the new mode.
+		/// </summary>
+		private void Pump() {
+			lock (receiveLock) {
+				if (delivering) return;
+				delivering = true;
+				try {
+					while (receiving && heldCount > 0) {
+						int used = DeliverNext();
+						if (used == 0) break;
+						heldCount -= used;
+						Buffer.BlockCopy(held, used, held, 0, heldCount);
+					}
 				}
-				else if (buffer[index] == 10) {
-					cut = length >= 2 && pendingLine.Z(length - 2) == 13 ? length - 2 : length - 1;
-				}
-				if (cut >= 0) {
-					byte[] line = StringUtil2.CopyOf(pendingLine.M(), 0, cut);
-					pendingLine.x();
-					owner.DeliverData(line);
+				finally {
+					delivering = false;
 				}
 			}
 		}
 
-		private static bool EndsWith(ByteBuffer3 data, byte[] tail) {
-			int start = data.H() - tail.Length;
+		/// <summary>Hands on the next piece of the kept bytes; returns how many bytes it took (0: none yet).</summary>
+		private int DeliverNext() {
+			if (lineMode) {
+				for (int index = 0; index < heldCount; index++) {
+					int cut = -1;
+					if (lineTerminator.Length > 0) {
+						if (index + 1 >= lineTerminator.Length && EndsWith(held, index + 1, lineTerminator)) cut = index + 1 - lineTerminator.Length;
+					}
+					else if (held[index] == 10) {
+						cut = index >= 1 && held[index - 1] == 13 ? index - 1 : index;
+					}
+					if (cut >= 0) {
+						owner.DeliverData(StringUtil2.CopyOf(held, 0, cut), cut);
+						return index + 1;
+					}
+				}
+				return 0;
+			}
+			int count = heldCount;
+			if (byteLimit > 0) {
+				if (limitReached) return 0;
+				count = Math.Min(count, byteLimit);
+				byteLimit -= count;
+				if (byteLimit == 0) limitReached = true;
+			}
+			// With mO the session takes the receive buffer itself, of which bji bytes are valid.
+			owner.DeliverData(owner.mO ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
+			return count;
+		}
+
+		private static bool EndsWith(byte[] data, int length, byte[] tail) {
+			int start = length - tail.Length;
 			for (int index = 0; index < tail.Length; index++) {
-				if (data.Z(start + index) != tail[index]) return false;
+				if (data[start + index] != tail[index]) return false;
 			}
 			return true;
 		}
