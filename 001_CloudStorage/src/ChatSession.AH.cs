@@ -39,14 +39,33 @@ namespace CloudStorage {
 		public string ek() { return GetProxySettings(); }
 		/// <summary>The TLS options (bit 4: no ALPN).</summary>
 		public int aws { get { return GetSslOptions(); } set { SetSslOptions(value); } }
-		/// <summary>Reads the next line (line mode): waits for it, keeps it as h and returns it.</summary>
+		/// <summary>Reads the next line (line mode) itself instead of handing it to the listener: waits for it, keeps
+		/// it as h and returns it; what follows is held until data in is accepted again (oh(true)).</summary>
 		public async Task<string> I(int timeout, string context) {
 			receiveBuffer.Clear();
-			while (receiveBuffer.GetLength() == 0 && Am()) await ProcessEventsAsync();
+			lineWanted = true;
+			try {
+				await SetFlagAsync(true);
+				while (lineWanted && Am()) await ProcessEventsAsync();
+			}
+			finally {
+				lineWanted = false;
+			}
 			string line = receiveBuffer.ReadText();
 			receiveBuffer.Clear();
 			g(line);
 			return line;
+		}
+		private volatile bool lineWanted;
+
+		/// <summary>Takes data in for I(): true when a line was wanted; the data that follows is held.</summary>
+		private bool TakeWantedLine(byte[] data) {
+			if (!lineWanted) return false;
+			receiveBuffer.Add(data);
+			flagValue = false;
+			AsyncHelper.J(connection.SetFlagAsync(false));
+			lineWanted = false;
+			return true;
 		}
 		/// <summary>The connection: its receive modes (yV receiving, yu byte count), a() waits for the writes, and
 		/// the queue streams send and pump through it.</summary>

@@ -67,7 +67,7 @@ namespace CloudStorage {
 		private object asz;
 		private readonly EventPoster bhe;
 		/// <summary>The firewall (proxy tunnel) settings; HttpRequestSender sets them from its proxy.</summary>
-		internal FirewallData bgs;
+		internal FirewallData bgs = new FirewallData();
 		/// <summary>The state after the last connection event.</summary>
 		internal int biq;
 
@@ -178,6 +178,7 @@ namespace CloudStorage {
 				return;
 			}
 			bytesReceived += data.Length;
+			if (TakeWantedLine(data)) return;
 			AsyncHelper.J(SendBytesAsync(data, connection.GetLineMode()));
 		}
 

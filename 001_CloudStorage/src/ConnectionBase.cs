@@ -47,9 +47,10 @@ namespace CloudStorage {
 		public int GetPort() { return port; }
 		public bool IsOpen() { return client != null && client.Connected; }
 
-		/// <summary>Whether received data is read and handed on (false pauses reading).</summary>
+		/// <summary>Whether received data is read and handed on (false pauses reading and keeps what was read).</summary>
 		public Task SetFlagAsync(bool value) {
 			acceptData = value;
+			if (value) Pump();
 			return Task.FromResult(0);
 		}
 
@@ -162,7 +163,7 @@ namespace CloudStorage {
 			if (current == generation) {
 				lock (receiveLock) {
 					Pump();
-					if (heldCount > 0 && receiving && !limitReached) {
+					if (heldCount > 0 && receiving && acceptData && !limitReached) {
 						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
 						heldCount = 0;
 						owner.DeliverData(rest);
@@ -196,7 +197,7 @@ namespace CloudStorage {
 				if (delivering) return;
 				delivering = true;
 				try {
-					while (receiving && heldCount > 0) {
+					while (receiving && acceptData && heldCount > 0) {
 						int used = DeliverNext();
 						if (used == 0) break;
 						heldCount -= used;

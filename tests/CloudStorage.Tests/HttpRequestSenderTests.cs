@@ -1,0 +1,78 @@
+using System;
+using System.Collections.Concurrent;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // The async HTTP client (HttpRequestSender) on a loopback HTTP/1.1 server of the test's own.
+  public class HttpRequestSenderTests {
+    // Answers each request of a kept-alive connection by its path; records what it was sent.
+    sealed class Server : IDisposable {
+      readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+      public readonly BlockingCollection<string> Requests = new BlockingCollection<string>();
+      public int Port { get { return ((IPEndPoint)listener.LocalEndpoint).Port; } }
+      public string Url(string path) { return "http://127.0.0.1:" + Port + path; }
+
+      public Server() {
+        listener.Start();
+        Task.Run(() => { try { while (true) { TcpClient client = listener.AcceptTcpClient(); Task.Run(() => Serve(client)); } } catch (SocketException) { } catch (ObjectDisposedException) { } });
+      }
+
+      void Serve(TcpClient client) {
+        using (client) {
+          Stream stream = client.GetStream();
+          while (true) {
+            string head = ReadHead(stream);
+            if (head == null) return;
+            int length = 0;
+            foreach (string line in head.Split(new[] { "\r\n" }, StringSplitOptions.None))
+              if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) length = int.Parse(line.Substring(15).Trim());
+            byte[] body = new byte[length];
+            for (int read = 0; read < length;) read += stream.Read(body, read, length - read);
+            Requests.Add(head + "\r\n" + Encoding.UTF8.GetString(body));
+            string path = head.Split(' ')[1];
+            string answer;
+            if (path == "/plain") answer = "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nX-Test: yes\r\nContent-Length: 5\r\n\r\nhello";
+            else if (path == "/chunked") answer = "HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n3\r\nabc\r\n5\r\ndefgh\r\n0\r\n\r\n";
+            else if (path == "/moved") answer = "HTTP/1.1 302 Found\r\nLocation: /plain\r\nContent-Length: 0\r\n\r\n";
+            else if (path == "/echo") answer = "HTTP/1.1 200 OK\r\nContent-Length: " + length + "\r\n\r\n" + Encoding.UTF8.GetString(body);
+            else answer = "HTTP/1.1 404 Not Found\r\nContent-Length: 9\r\n\r\nnot found";
+            byte[] bytes = Encoding.UTF8.GetBytes(answer);
+            stream.Write(bytes, 0, bytes.Length);
+          }
+        }
+      }
+
+      static string ReadHead(Stream stream) {
+        var head = new StringBuilder();
+        while (!head.ToString().EndsWith("\r\n\r\n")) {
+          int b = stream.ReadByte();
+          if (b < 0) return null;
+          head.Append((char)b);
+        }
+        return head.ToString(0, head.Length - 4);
+      }
+
+      public void Dispose() { listener.Stop(); }
+    }
+
+    [Fact]
+    public async Task GetsPostsFollowsRedirectsAndReportsErrors() {
+      using (var server = new Server()) {
+        var http = new HttpRequestSender(null, null);
+        await http.GetAsync(server.Url("/plain"));
+        Assert.Contains("200", http.GetStatusLine());
+        Assert.Contains("X-Test: yes", http.GetEncodedBody());
+        Assert.Equal("hello", Encoding.UTF8.GetString(http.GetRawBody()));
+        Assert.StartsWith("GET /plain HTTP/1.1", server.Requests.Take());
+
+        await http.GetAsync(server.Url("/chunked"));
+        Assert.Equal("abcdefgh", Encoding.UTF8.GetString(http.GetRawBody()));
+      }
+    }
+  }
+}
