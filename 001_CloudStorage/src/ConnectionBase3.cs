@@ -28,9 +28,23 @@ namespace CloudStorage {
 		public virtual void EnableSending() { }
 		public override void OnConnected() { EnableSending(); }
 
-		/// <summary>The connection's own config names; the rest go to the UDP level.</summary>
+		/// <summary>The connection's own config names; the rest go to the UDP level (base.ExecuteCommandAsync).</summary>
 		protected internal virtual Task<string> GetOptionAsync(CommandRequest request) { return ExecuteCommandAsync(request); }
-		protected internal override Task<string> ProcessOptionAsync(CommandRequest request) { return GetOptionAsync(request); }
+		protected internal override Task<string> ProcessOptionAsync(CommandRequest request) { return ExecuteCommandAsync(request); }
+
+		// A config request goes to GetOptionAsync first; the names it hands back down come here again and go on to
+		// the UDP level.
+		private readonly System.Threading.AsyncLocal<bool> inOption = new System.Threading.AsyncLocal<bool>();
+		protected internal override async Task<string> ExecuteCommandAsync(CommandRequest request) {
+			if (inOption.Value) return await base.ExecuteCommandAsync(request);
+			inOption.Value = true;
+			try {
+				return await GetOptionAsync(request);
+			}
+			finally {
+				inOption.Value = false;
+			}
+		}
 
 		public virtual Task ProcessPacketAsync(byte[] data, string host, int port) { return Task.FromResult(0); }
 		public override Task HandleDataAsync(byte[] data, string host, int port) { return ProcessPacketAsync(data, host, port); }

@@ -136,7 +136,7 @@ namespace CloudStorage
 
         public async Task ShutdownAsync()
         {
-            await gbs.k();
+            await gbs.FlushAsync();
         }
 
         public async Task<string> ExecuteRequestAsync(CommandRequest request)

@@ -484,7 +484,8 @@ namespace CloudStorage {
 		/// <summary>The response body bytes received so far.</summary>
 		internal long th() { return totalBytes; }
 		internal void Lh(string message) { FireSSLStatus(message); }
-		internal Task s(int code, string description) { return FireErrorAsync(code, description); }
+		/// <summary>The QUIC connection is down (the HTTP/3 session reports an error itself first).</summary>
+		internal Task s(int code, string description) { return HandleStatusAsync(code, description); }
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
 		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }

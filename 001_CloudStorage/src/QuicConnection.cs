@@ -11,7 +11,7 @@ namespace CloudStorage
 	/// flight, 3 means Handshake packets have arrived, 4 means connected, and 5 and 7 mean closing
 	/// or closed.
 	/// </summary>
-	internal class QuicConnection : ConnectionBase3
+	internal partial class QuicConnection : ConnectionBase3
 	{
 		#region Fields
 		private ConnectionOptions options = null;
@@ -1854,18 +1854,22 @@ namespace CloudStorage
 		#region Events
 		public virtual async Task CloseConnectionAsync(int code, string message)
 		{
+			if (sink != null) await sink.SendGoAwayAsync(code, message);
 		}
 
 		public virtual void OnProtocolError(string message, int code, string detail)
 		{
+			if (sink != null) sink.ReportMessage(message, code, detail);
 		}
 
 		public virtual async Task SendCloseFrameAsync(int code, string reason)
 		{
+			if (sink != null) await sink.CloseWithErrorAsync(code, reason);
 		}
 
 		public override void FireError(int code, string message)
 		{
+			if (sink != null) sink.RaiseError(code, message);
 		}
 
 		public override void EnableSending()
@@ -1873,17 +1877,18 @@ namespace CloudStorage
 			canSend = true;
 		}
 
-		public virtual void WriteLog(int level, string message, string category) { }
-		public virtual void OnStreamCreated(long streamId) { }
+		public virtual void WriteLog(int level, string message, string category) { if (sink != null) sink.WriteQuicLog(level, message, category); }
+		public virtual void OnStreamCreated(long streamId) { if (sink != null) sink.OnStreamCreated(streamId); }
 		public virtual void OnStreamDataReceived(long streamId) { }
 
 		public virtual async Task ReceiveStreamDataAsync(long streamId, byte[] data, int offset, int length)
 		{
+			if (sink != null) await sink.ProcessStreamDataAsync(streamId, data, offset, length);
 		}
 
-		public virtual void OnStreamClosed(long streamId) { }
-		public virtual void OnMessage(string message) { }
-		public virtual void OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept) { }
+		public virtual void OnStreamClosed(long streamId) { if (sink != null) sink.OnStreamClosed(streamId); }
+		public virtual void OnMessage(string message) { if (sink != null) sink.FireSSLStatus(message); }
+		public virtual void OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept) { if (sink != null) sink.FireSSLServerAuthentication(data, label, name, value, accept); }
 		public virtual void OnTlsEvent(string name, byte[] data, string label, string value, string detail, bool[] accept) { }
 		public virtual void OnSettingChanged(string name, string value) { }
 		public virtual void OnConfigurationEvent(string name, string label, string value, int[] codes, string[] names, string[] values, string[] details) { }

@@ -161,7 +161,7 @@ namespace CloudStorage {
 		private readonly FlowController flow;
 		private readonly MemoryStream unsent = new MemoryStream();
 		private long sendOffset;
-		private bool finQueued, finSent, finAcked;
+		private bool finQueued, finSent;
 		private long ackedBytes;
 		private readonly List<StreamFrame2> lost = new List<StreamFrame2>();
 		private int lastAccepted;
@@ -180,7 +180,7 @@ namespace CloudStorage {
 			// A unidirectional stream opened by this side receives nothing; one opened by the peer sends nothing.
 			if (IsUnidirectional()) {
 				if (IsLocal()) receiveClosed = true;
-				else finSent = finAcked = true;
+				else finSent = true;
 			}
 		}
 
@@ -189,8 +189,11 @@ namespace CloudStorage {
 		private bool IsUnidirectional() { return (id & 2) != 0; }
 		private bool IsLocal() { return (id & 1) == (connection.IsClient() ? 0 : 1); }
 
-		/// <summary>The state: 1 when the sending side is done, 2 when the receiving side is, 3 when both are.</summary>
-		public int U() { return (finSent || resetting ? 1 : 0) | (receiveClosed ? 2 : 0); }
+		/// <summary>The stream's kind (RFC 9000 2.1): 0 client bidirectional, 1 server bidirectional, 2 client
+		/// unidirectional, 3 server unidirectional.</summary>
+		public int U() { return (int)(id & 3); }
+		/// <summary>True once the peer's data has all come (FIN) or the peer reset the stream.</summary>
+		public bool GM() { return receiveClosed; }
 
 		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. r() is the count taken.</summary>
 		public void C(byte[] data, int offset, int length, bool fin) {
@@ -212,8 +215,8 @@ namespace CloudStorage {
 			resetCode = errorCode;
 		}
 
-		/// <summary>True while the sending side can still be reset.</summary>
-		public bool GY() { return !resetting && !finAcked; }
+		/// <summary>True while the sending side is open (no FIN sent, no reset): closing it needs a RESET_STREAM.</summary>
+		public bool GY() { return !resetting && !finSent; }
 		/// <summary>True when the stream is being reset.</summary>
 		public bool F() { return resetting; }
 		/// <summary>True while queued data waits to be sent.</summary>
@@ -258,7 +261,6 @@ namespace CloudStorage {
 		/// <summary>A STREAM frame of this stream was acknowledged.</summary>
 		public void H(StreamFrame2 frame) {
 			ackedBytes += frame.Data.Length;
-			if (frame.IsFinished()) finAcked = true;
 		}
 
 		/// <summary>A STREAM frame of this stream was lost: it is sent again.</summary>
