@@ -176,7 +176,8 @@ namespace CloudStorage {
 			this.id = id;
 			this.connection = connection;
 			TransportParameters peer = connection.GetPeerParameters();
-			flow = new FlowController(connection, connectionFlow, peer == null ? 0 : peer.StreamData, connection.GetStreamWindow(), connection.GetMaxWindow());
+			long sendLimit = peer == null ? 0 : (id & 2) != 0 ? peer.StreamDataUni : peer.StreamData;
+			flow = new FlowController(connection, connectionFlow, sendLimit, connection.GetStreamWindow(), connection.GetMaxWindow());
 			// A unidirectional stream opened by this side receives nothing; one opened by the peer sends nothing.
 			if (IsUnidirectional()) {
 				if (IsLocal()) receiveClosed = true;

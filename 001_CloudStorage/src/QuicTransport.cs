@@ -18,6 +18,8 @@ namespace CloudStorage {
 		public int i = 3;
 		public int O = 25;
 		public long StreamData = 262144;
+		/// <summary>The peer's initial data limit of the unidirectional streams this side opens.</summary>
+		public long StreamDataUni = 262144;
 		public byte[] hos = new byte[0];
 
 		/// <summary>The quic_transport_parameters extension value.</summary>
@@ -40,7 +42,7 @@ namespace CloudStorage {
 		/// <summary>Reads the peer's quic_transport_parameters extension value (absent ones are 0, as RFC 9000 says,
 		/// but the ACK delay exponent 3 and max ACK delay 25).</summary>
 		public static TransportParameters Decode(byte[] data) {
-			TransportParameters result = new TransportParameters { H = 0, f = 0, L = 0, n = 0, StreamData = 0 };
+			TransportParameters result = new TransportParameters { H = 0, f = 0, L = 0, n = 0, StreamData = 0, StreamDataUni = 0 };
 			PacketBuffer2 input = new PacketBuffer2(data);
 			while (input.a() > 0) {
 				long id = input.ReadVarInt();
@@ -52,6 +54,7 @@ namespace CloudStorage {
 					case 0x04: result.f = field.ReadVarInt(); break;
 					// initial_max_stream_data_bidi_remote: the peer's limit for the streams this side opens.
 					case 0x06: result.StreamData = field.ReadVarInt(); break;
+					case 0x07: result.StreamDataUni = field.ReadVarInt(); break;
 					case 0x08: result.n = (int)field.ReadVarInt(); break;
 					case 0x09: result.L = field.ReadVarInt(); break;
 					case 0x0a: result.i = (int)field.ReadVarInt(); break;

@@ -1,7 +1,9 @@
 using System;
 using System.Collections;
 using System.IO;
+using System.Net.Security;
 using System.Security.Cryptography;
+using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using System.Threading.Tasks;
 
@@ -169,20 +171,22 @@ namespace CloudStorage {
 					transcript.Write(message, 0, message.Length);
 					break;
 				case 11:
-					body.n();
 					body.p(body.n());
-					if (body.a() >= 3) {
-						body.r();
-						int certLength = body.r();
-						serverCertificate = body.fj(certLength);
-					}
+					body.r();
+					if (body.a() < 3) throw new ApiException(1999, "The server sent no certificate.");
+					serverCertificate = body.fj(body.r());
+					transcript.Write(message, 0, message.Length);
+					AuthenticateServer();
+					break;
+				case 15:
+					VerifyServerSignature(body);
 					transcript.Write(message, 0, message.Length);
 					break;
 				case 20:
 					await FinishAsync(body, message);
 					break;
 				default:
-					// CertificateVerify and others only join the transcript.
+					// Other messages (NewSessionTicket comes only after the handshake) join the transcript.
 					transcript.Write(message, 0, message.Length);
 					break;
 			}
@@ -264,6 +268,48 @@ namespace CloudStorage {
 			info["SSLNegotiatedKeyExchangeSize"] = "255";
 			if (negotiatedAlpn != null) info["SSLNegotiatedALPN"] = negotiatedAlpn;
 			return info;
+		}
+
+		/// <summary>The platform's chain and host name checks of the server's certificate go to the SSLServerAuthentication
+		/// event (through the connection), whose handler may accept or refuse it.</summary>
+		private void AuthenticateServer() {
+			X509Certificate2 certificate = new X509Certificate2(serverCertificate);
+			SslPolicyErrors errors = SslPolicyErrors.None;
+			using (X509Chain chain = new X509Chain()) {
+				chain.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck;
+				if (!chain.Build(certificate)) errors |= SslPolicyErrors.RemoteCertificateChainErrors;
+			}
+			if (!MatchesHost(certificate, connection.GetRemoteHostName())) errors |= SslPolicyErrors.RemoteCertificateNameMismatch;
+			bool[] accept = { errors == SslPolicyErrors.None };
+			connection.OnHandshakeData(serverCertificate, certificate.Subject, certificate.Issuer, "SslPolicyErrors." + errors, accept);
+			if (!accept[0]) throw new ApiException(1999, "The server certificate was not accepted (" + errors + ").");
+			connection.OnMessage("Server certificate accepted: " + certificate.Subject);
+		}
+
+		private static bool MatchesHost(X509Certificate2 certificate, string host) {
+			var names = new System.Collections.Generic.List<string>();
+			foreach (X509Extension extension in certificate.Extensions) {
+				if (extension.Oid.Value != "2.5.29.17") continue;
+				foreach (System.Text.RegularExpressions.Match match in System.Text.RegularExpressions.Regex.Matches(extension.Format(false), @"(?:DNS Name|DNS|IP Address)[=:]([^,\s]+)")) names.Add(match.Groups[1].Value);
+			}
+			if (names.Count == 0) names.Add(certificate.GetNameInfo(X509NameType.SimpleName, false));
+			foreach (string name in names) {
+				if (string.Equals(name, host, StringComparison.OrdinalIgnoreCase)) return true;
+				if (name.StartsWith("*.") && host.IndexOf('.') > 0 && string.Equals(name.Substring(1), host.Substring(host.IndexOf('.')), StringComparison.OrdinalIgnoreCase)) return true;
+			}
+			return false;
+		}
+
+		/// <summary>CertificateVerify (RFC 8446 4.4.3): the server's signature over the transcript with its certificate's key.</summary>
+		private void VerifyServerSignature(PacketBuffer2 body) {
+			int scheme = body.ReadUInt16();
+			byte[] signature = body.fj(body.ReadUInt16());
+			byte[] content = Asn1Node.Concat(Encoding.ASCII.GetBytes(new string(' ', 64) + "TLS 1.3, server CertificateVerify"), new byte[] { 0 }, TranscriptHash());
+			TlsContext context = new TlsContext();
+			context.iij = 772;
+			context.iiu = scheme;
+			context.iin = new CertificateHandle(serverCertificate);
+			if (!context.Ay(content, signature, "")) throw new ApiException(1999, "The server's TLS CertificateVerify signature does not verify.");
 		}
 
 		/// <summary>The server's certificate (DER), once received.</summary>
