@@ -14,8 +14,8 @@ namespace CloudStorage {
 		/// <summary>The TLS start mode: 1 implicit TLS, 3 none.</summary>
 		public void JA(int mode) { SetSslStartMode(mode); }
 		public int eJ() { return GetSslStartMode(); }
-		/// <summary>Connected.</summary>
-		public bool Am() { return connectionState == 2; }
+		/// <summary>Connected (an HTTP/3 request sender is connected through its QUIC session).</summary>
+		public bool Am() { return IsConnected(); }
 		/// <summary>Connects to the remote host set by oA/ou.</summary>
 		public Task p() { return ConnectAsync(remoteHost, remotePort); }
 		/// <summary>The remote host's address.</summary>

@@ -485,7 +485,10 @@ namespace CloudStorage {
 		internal long th() { return totalBytes; }
 		internal void Lh(string message) { FireSSLStatus(message); }
 		/// <summary>The QUIC connection is down (the HTTP/3 session reports an error itself first).</summary>
-		internal Task s(int code, string description) { return HandleStatusAsync(code, description); }
+		internal async Task s(int code, string description) {
+			await HandleStatusAsync(code, description);
+			WakeEventPump();
+		}
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
 		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }

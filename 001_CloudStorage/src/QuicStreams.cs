@@ -327,7 +327,7 @@ namespace CloudStorage {
 		private long peerBidiLimit = 0, peerUniLimit = 0;
 		private long localBidiLimit = 100, localUniLimit = 100;
 		private long openedBidi, openedUni;
-		private readonly long[] highestSeen = { -1, -1, -1, -1 };
+		private readonly HashSet<long> removed = new HashSet<long>();
 
 		public StreamManager(QuicConnection connection) { this.connection = connection; }
 
@@ -353,20 +353,19 @@ namespace CloudStorage {
 			QuicStream stream = new QuicStream(streamId, connection, connection.GetFlowController());
 			streams[streamId] = stream;
 			order.Add(stream);
-			int kind = (int)(streamId & 3);
-			if (streamId > highestSeen[kind]) highestSeen[kind] = streamId;
 			return stream;
 		}
 
 		public QuicStream q(long streamId) { return (QuicStream)streams[streamId]; }
 
 		/// <summary>True for a stream that existed and was removed.</summary>
-		public bool F(long streamId) { return streams[streamId] == null && streamId <= highestSeen[(int)(streamId & 3)]; }
+		public bool F(long streamId) { return removed.Contains(streamId); }
 
 		public void I(long streamId) {
 			QuicStream stream = q(streamId);
 			if (stream == null) return;
 			streams.Remove(streamId);
+			removed.Add(streamId);
 			for (int i = 0; i < order.Count; i++) {
 				if (order[i] == stream) { order.a(i); break; }
 			}
@@ -383,6 +382,7 @@ namespace CloudStorage {
 		public void x() {
 			streams.Clear();
 			order.Clear();
+			removed.Clear();
 		}
 
 		/// <summary>The peer's bidirectional limit (MAX_STREAMS 0x12).</summary>

@@ -42,6 +42,8 @@ namespace CloudStorage {
 		private string negotiatedAlpn;
 		private byte[] serverCertificate;
 		private bool finished;
+		/// <summary>The host name the handshake is for (SNI, certificate name check).</summary>
+		private string serverName = "";
 
 		public TlsSession(QuicConnection connection) {
 			this.connection = connection;
@@ -119,6 +121,8 @@ namespace CloudStorage {
 			using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(random);
 			PacketBuffer2 extensions = new PacketBuffer2();
 			string host = connection.GetRemoteHostName();
+			if (string.IsNullOrEmpty(host)) host = connection.GetRemoteHost();
+			serverName = host;
 			System.Net.IPAddress address;
 			if (!string.IsNullOrEmpty(host) && !System.Net.IPAddress.TryParse(host, out address)) {
 				byte[] name = Encoding.ASCII.GetBytes(host);
@@ -279,7 +283,7 @@ namespace CloudStorage {
 				chain.ChainPolicy.RevocationMode = X509RevocationMode.NoCheck;
 				if (!chain.Build(certificate)) errors |= SslPolicyErrors.RemoteCertificateChainErrors;
 			}
-			if (!MatchesHost(certificate, connection.GetRemoteHostName())) errors |= SslPolicyErrors.RemoteCertificateNameMismatch;
+			if (!MatchesHost(certificate, serverName)) errors |= SslPolicyErrors.RemoteCertificateNameMismatch;
 			bool[] accept = { errors == SslPolicyErrors.None };
 			connection.OnHandshakeData(serverCertificate, certificate.Subject, certificate.Issuer, "SslPolicyErrors." + errors, accept);
 			if (!accept[0]) throw new ApiException(1999, "The server certificate was not accepted (" + errors + ").");

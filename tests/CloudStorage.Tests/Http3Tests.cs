@@ -1,0 +1,68 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+using System.Text;
+using System.Threading.Tasks;
+using Xunit;
+
+namespace CloudStorage.Tests {
+  // HTTP/3 through the library's HTTP client (HttpRequestSender with HTTPVersion 3.0: Http3Connection, QPACK and the
+  // QUIC connection with its TLS 1.3 handshake) against Debian's ngtcp2 HTTP/3 server (gtlsserver, package ngtcp2-server).
+  public class Http3Tests {
+    // The component that owns the sender: takes its SSLServerAuthentication event.
+    sealed class Owner : ICloudClient {
+      public bool Accept;
+      public string Status = "";
+      public void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) { Status = status; accept[0] = Accept; }
+      public void FireSSLStatus(string message) { }
+    }
+
+    static async Task<HttpRequestSender> Get(string url, Owner owner) {
+      var http = new HttpRequestSender(null, owner);
+      http.SetHttpVersion("3.0");
+      Task get = http.GetAsync(url);
+      if (await Task.WhenAny(get, Task.Delay(30000)) != get) throw new TimeoutException("HTTP/3 GET " + url);
+      await get;
+      return http;
+    }
+
+    [Fact]
+    public async Task GetOverHttp3() {
+      string dir = Path.Combine(Path.GetTempPath(), "q19h3-" + Guid.NewGuid().ToString("N"));
+      CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost");
+      Directory.CreateDirectory(Path.Combine(dir, "htdocs"));
+      File.WriteAllText(Path.Combine(dir, "htdocs", "hello.txt"), "hello over h3");
+      int port;
+      using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+      var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", "-q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
+        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
+      try {
+        server.OutputDataReceived += (s, e) => { };
+        server.ErrorDataReceived += (s, e) => { };
+        server.BeginOutputReadLine();
+        server.BeginErrorReadLine();
+        await Task.Delay(500);
+        string url = "https://localhost:" + port + "/hello.txt";
+
+        // The self-signed certificate is reported (its chain fails, its name fits) and accepted by the owner.
+        var owner = new Owner { Accept = true };
+        HttpRequestSender http = await Get(url, owner);
+        Assert.Contains("200", http.GetStatusLine());
+        Assert.Equal("hello over h3", Encoding.UTF8.GetString(http.GetRawBody()));
+        Assert.Contains("RemoteCertificateChainErrors", owner.Status);
+        Assert.DoesNotContain("NameMismatch", owner.Status);
+
+        // Refused by the owner: the connection is not made.
+        var refusing = new Owner { Accept = false };
+        var error = await Assert.ThrowsAnyAsync<Exception>(() => Get(url, refusing));
+        Assert.Contains("not accepted", error.ToString());
+      } finally {
+        if (!server.HasExited) server.Kill();
+        server.WaitForExit(5000);
+        Directory.Delete(dir, true);
+      }
+    }
+  }
+}
