@@ -47,7 +47,18 @@ namespace CloudStorage {
 		}
 
 		public virtual Task ProcessPacketAsync(byte[] data, string host, int port) { return Task.FromResult(0); }
-		public override Task HandleDataAsync(byte[] data, string host, int port) { return ProcessPacketAsync(data, host, port); }
+		/// <summary>Held by the sender's pass and by the processing of a received datagram: both change the connection's
+		/// packet and frame queues.</summary>
+		protected internal readonly System.Threading.SemaphoreSlim sendLock = new System.Threading.SemaphoreSlim(1, 1);
+		public override async Task HandleDataAsync(byte[] data, string host, int port) {
+			await sendLock.WaitAsync();
+			try {
+				await ProcessPacketAsync(data, host, port);
+			}
+			finally {
+				sendLock.Release();
+			}
+		}
 
 		/// <summary>Clears the error kept from an earlier operation.</summary>
 		protected void G() { D(null); }

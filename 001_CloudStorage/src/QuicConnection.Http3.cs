@@ -43,6 +43,8 @@ namespace CloudStorage {
 		public Task e(long streamId, byte[] data, int offset, int length, bool fin) { return SendStreamSegmentAsync(streamId, data, offset, length, fin); }
 		/// <summary>Closes a stream with an application error code.</summary>
 		public Task D(long streamId, long code) { return SendMaxStreamDataAsync(streamId, code); }
+		/// <summary>The connection's initial receive window (initial_max_data that this side gives).</summary>
+		public long GetInitialMaxData() { return initialMaxData; }
 		/// <summary>The open streams.</summary>
 		public ObjectList2 J() { return GetStreamList(); }
 	}

@@ -952,6 +952,9 @@ namespace CloudStorage
 			// what to send. The pass sends at most one packet.
 			while (connectionState != 0)
 			{
+				// A pass and the processing of a received datagram (ConnectionBase3) do not overlap; while a
+				// datagram is processed, the loop checks the state again (a close received stops it).
+				if (!await sendLock.WaitAsync(50)) continue;
 				QueueBlockedFrames();
 				QueueAckFrames();
 				CheckLossTimer();
@@ -998,6 +1001,7 @@ namespace CloudStorage
 					}
 				}
 
+				sendLock.Release();
 				if (!sent)
 				{
 					// The loop does not sleep while handshake keys are still being used. After

@@ -13,6 +13,8 @@ namespace CloudStorage {
 	internal class FlowController {
 		protected readonly QuicConnection connection;
 		private readonly FlowController parent;
+		/// <summary>The stream this limits (-1: the connection).</summary>
+		private readonly long streamId;
 		protected long sendLimit;
 		protected long sent;
 		private long blockedAt = -1;
@@ -22,9 +24,10 @@ namespace CloudStorage {
 		protected long window;
 		private readonly long maxWindow;
 
-		public FlowController(QuicConnection connection, FlowController parent, long sendLimit, long window, long maxWindow) {
+		public FlowController(QuicConnection connection, FlowController parent, long streamId, long sendLimit, long window, long maxWindow) {
 			this.connection = connection;
 			this.parent = parent;
+			this.streamId = streamId;
 			this.sendLimit = sendLimit;
 			this.window = window;
 			this.maxWindow = maxWindow;
@@ -64,10 +67,11 @@ namespace CloudStorage {
 		/// <summary>The limit that sending is blocked at.</summary>
 		public long U() { return sendLimit; }
 
-		/// <summary>Counts bytes received.</summary>
+		/// <summary>Counts bytes received; once half the window is used, a MAX_STREAM_DATA (MAX_DATA) frame gives more.</summary>
 		public void uB(long count) {
 			received += count;
 			if (parent != null) parent.uB(count);
+			if (x()) connection.QueueFlowBlocked(streamId >= 0, streamId);
 		}
 
 		/// <summary>True when half the window given to the peer is used.</summary>
@@ -85,7 +89,7 @@ namespace CloudStorage {
 	/// <summary>The connection's flow control (MAX_DATA, DATA_BLOCKED).</summary>
 	internal sealed class ConnectionFlowController : FlowController {
 		public ConnectionFlowController(QuicConnection connection, long initialMaxData, long maxReceiveWindow)
-			: base(connection, null, 0, initialMaxData, maxReceiveWindow) {
+			: base(connection, null, -1, 0, initialMaxData, maxReceiveWindow) {
 		}
 		/// <summary>True when the window given to the peer is due for an update.</summary>
 		public bool T() { return x(); }
@@ -177,7 +181,7 @@ namespace CloudStorage {
 			this.connection = connection;
 			TransportParameters peer = connection.GetPeerParameters();
 			long sendLimit = peer == null ? 0 : (id & 2) != 0 ? peer.StreamDataUni : peer.StreamData;
-			flow = new FlowController(connection, connectionFlow, sendLimit, connection.GetStreamWindow(), connection.GetMaxWindow());
+			flow = new FlowController(connection, connectionFlow, id, sendLimit, connection.GetStreamWindow(), connection.GetMaxWindow());
 			// A unidirectional stream opened by this side receives nothing; one opened by the peer sends nothing.
 			if (IsUnidirectional()) {
 				if (IsLocal()) receiveClosed = true;

@@ -115,6 +115,9 @@ namespace CloudStorage {
 		// ---- handshake ----
 		/// <summary>The ClientHello with the transport parameters (it starts the transcript).</summary>
 		public Task<byte[]> C(TransportParameters parameters) {
+			// The limits given to the peer are the windows the connection's flow controllers start from.
+			parameters.f = connection.GetInitialMaxData();
+			parameters.StreamData = connection.GetStreamWindow();
 			privateKey = new byte[32];
 			using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(privateKey);
 			byte[] random = new byte[32];

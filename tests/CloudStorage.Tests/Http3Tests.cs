@@ -34,6 +34,9 @@ namespace CloudStorage.Tests {
       CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost");
       Directory.CreateDirectory(Path.Combine(dir, "htdocs"));
       File.WriteAllText(Path.Combine(dir, "htdocs", "hello.txt"), "hello over h3");
+      byte[] big = new byte[1500000];
+      new Random(19).NextBytes(big);
+      File.WriteAllBytes(Path.Combine(dir, "htdocs", "big.bin"), big);
       int port;
       using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
       var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", "-q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
@@ -53,6 +56,10 @@ namespace CloudStorage.Tests {
         Assert.Equal("hello over h3", Encoding.UTF8.GetString(http.GetRawBody()));
         Assert.Contains("RemoteCertificateChainErrors", owner.Status);
         Assert.DoesNotContain("NameMismatch", owner.Status);
+
+        // A body larger than the receive windows (stream and connection) comes whole: the windows are moved on.
+        http = await Get("https://localhost:" + port + "/big.bin", owner);
+        Assert.Equal(big, http.GetRawBody());
 
         // Refused by the owner: the connection is not made.
         var refusing = new Owner { Accept = false };
