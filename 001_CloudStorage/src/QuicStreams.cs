@@ -203,14 +203,17 @@ namespace CloudStorage {
 		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. r() is the count taken.</summary>
 		public void C(byte[] data, int offset, int length, bool fin) {
 			if (finQueued || resetting) throw new ApiException(202, "The stream " + id + " is closed for sending.");
-			int room = SendBufferSize - (int)unsent.Length;
-			if (room <= 0 && length > 0) {
-				lastAccepted = 0;
-				throw new ApiException(135, "Operation would block.");
+			// The caller's thread queues, the sender's thread takes (T).
+			lock (unsent) {
+				int room = SendBufferSize - (int)unsent.Length;
+				if (room <= 0 && length > 0) {
+					lastAccepted = 0;
+					throw new ApiException(135, "Operation would block.");
+				}
+				lastAccepted = Math.Min(room, length);
+				unsent.Write(data, offset, lastAccepted);
+				if (fin && lastAccepted == length) finQueued = true;
 			}
-			lastAccepted = Math.Min(room, length);
-			unsent.Write(data, offset, lastAccepted);
-			if (fin && lastAccepted == length) finQueued = true;
 		}
 		public int r() { return lastAccepted; }
 
@@ -234,24 +237,34 @@ namespace CloudStorage {
 		/// <summary>The next STREAM frame that fits in room bytes: lost data first, then new data within flow credit.</summary>
 		public StreamFrame2 T(int room) {
 			if (resetting) return null;
-			if (lost.Count > 0) {
-				StreamFrame2 again = lost[0];
-				if (((Frame2)again).GetEncodedLength() > room) return null;
-				lost.RemoveAt(0);
-				return again;
-			}
 			int header = 1 + 8 + 8 + 4;
+			if (lost.Count > 0) {
+				// Sent again at its own offset; a part that does not fit stays for the next packet.
+				StreamFrame2 again = lost[0];
+				int fit = Math.Max(1, room - header);
+				if (again.Data.Length <= fit) {
+					lost.RemoveAt(0);
+					return again;
+				}
+				lost[0] = new StreamFrame2(id, again.StreamOffset + fit, again.Data.Length - fit, StringUtil2.U(again.Data, fit, again.Data.Length - fit), again.IsFinished());
+				return new StreamFrame2(id, again.StreamOffset, fit, StringUtil2.U(again.Data, 0, fit), false);
+			}
 			long credit = flow.ui();
-			int count = (int)Math.Min(Math.Min(unsent.Length, credit), Math.Max(0, room - header));
-			bool fin = finQueued && count == unsent.Length;
-			if (count == 0 && !(fin && !finSent)) return null;
-			byte[] pending = unsent.ToArray();
-			byte[] data = StringUtil2.U(pending, 0, count);
-			unsent.SetLength(0);
-			unsent.Write(pending, count, pending.Length - count);
-			StreamFrame2 frame = new StreamFrame2(id, sendOffset, count, data, fin);
-			sendOffset += count;
-			flow.Consume(count);
+			byte[] data;
+			bool fin;
+			lock (unsent) {
+				int count = (int)Math.Min(Math.Min(unsent.Length, credit), Math.Max(0, room - header));
+				fin = finQueued && count == unsent.Length;
+				if (count == 0 && !(fin && !finSent)) return null;
+				byte[] pending = unsent.ToArray();
+				data = StringUtil2.U(pending, 0, count);
+				unsent.SetLength(0);
+				unsent.Write(pending, count, pending.Length - count);
+			}
+			int length = data.Length;
+			StreamFrame2 frame = new StreamFrame2(id, sendOffset, length, data, fin);
+			sendOffset += length;
+			flow.Consume(length);
 			if (fin) finSent = true;
 			return frame;
 		}
@@ -282,7 +295,7 @@ namespace CloudStorage {
 
 		/// <summary>The peer asked this side to stop sending: the stream is reset with its code.</summary>
 		public void K(StopSendingFrame2 stop) {
-			unsent.SetLength(0);
+			lock (unsent) unsent.SetLength(0);
 			lost.Clear();
 			C(stop.AppErrorCode);
 		}

@@ -61,6 +61,15 @@ namespace CloudStorage.Tests {
         http = await Get("https://localhost:" + port + "/big.bin", owner);
         Assert.Equal(big, http.GetRawBody());
 
+        // A request body larger than the server's windows goes out within them (the server answers once it has all).
+        var put = new HttpRequestSender(null, owner);
+        put.SetHttpVersion("3.0");
+        put.LF(big);
+        Task upload = put.PutAsync(url);
+        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(30000)));
+        await upload;
+        Assert.Contains("200", put.GetStatusLine());
+
         // Refused by the owner: the connection is not made.
         var refusing = new Owner { Accept = false };
         var error = await Assert.ThrowsAnyAsync<Exception>(() => Get(url, refusing));
