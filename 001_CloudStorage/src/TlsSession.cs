@@ -113,8 +113,10 @@ namespace CloudStorage {
 		}
 
 		// ---- handshake ----
-		/// <summary>The ClientHello with the transport parameters (it starts the transcript).</summary>
+		/// <summary>The ClientHello with the transport parameters: it starts the transcript (again after a Retry).</summary>
 		public Task<byte[]> C(TransportParameters parameters) {
+			transcript = new MemoryStream();
+			incoming = new MemoryStream();
 			// The limits given to the peer are the windows the connection's flow controllers start from.
 			parameters.f = connection.GetInitialMaxData();
 			parameters.StreamData = connection.GetStreamWindow();

@@ -37,15 +37,9 @@ namespace CloudStorage.Tests {
       byte[] big = new byte[1500000];
       new Random(19).NextBytes(big);
       File.WriteAllBytes(Path.Combine(dir, "htdocs", "big.bin"), big);
-      int port;
-      using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
-      var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", "-q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
-        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
+      int port, retryPort;
+      Process server = StartServer(dir, "", out port), retryServer = StartServer(dir, "-V ", out retryPort);
       try {
-        server.OutputDataReceived += (s, e) => { };
-        server.ErrorDataReceived += (s, e) => { };
-        server.BeginOutputReadLine();
-        server.BeginErrorReadLine();
         await Task.Delay(500);
         string url = "https://localhost:" + port + "/hello.txt";
 
@@ -74,11 +68,28 @@ namespace CloudStorage.Tests {
         var refusing = new Owner { Accept = false };
         var error = await Assert.ThrowsAnyAsync<Exception>(() => Get(url, refusing));
         Assert.Contains("not accepted", error.ToString());
+
+        // A server that validates addresses first answers with a Retry: the client starts again with its token.
+        http = await Get("https://localhost:" + retryPort + "/hello.txt", owner);
+        Assert.Equal("hello over h3", Encoding.UTF8.GetString(http.GetRawBody()));
       } finally {
-        if (!server.HasExited) server.Kill();
-        server.WaitForExit(5000);
+        foreach (Process p in new[] { server, retryServer }) {
+          if (!p.HasExited) p.Kill();
+          p.WaitForExit(5000);
+        }
         Directory.Delete(dir, true);
       }
+    }
+
+    static Process StartServer(string dir, string options, out int port) {
+      using (var probe = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0))) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+      var server = Process.Start(new ProcessStartInfo("/usr/sbin/gtlsserver", options + "-q -d htdocs 127.0.0.1 " + port + " key.pem cert.pem") {
+        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true });
+      server.OutputDataReceived += (s, e) => { };
+      server.ErrorDataReceived += (s, e) => { };
+      server.BeginOutputReadLine();
+      server.BeginErrorReadLine();
+      return server;
     }
   }
 }
