@@ -136,6 +136,7 @@ namespace CloudStorage {
 		private long capacity;
 		private long maxCapacity;
 		private long peerCapacity, peerBlockedStreams;
+		private readonly List<long> blockedStreams = new List<long>();
 
 		public QpackContext(Http3Connection session) { this.session = session; }
 
@@ -214,9 +215,46 @@ namespace CloudStorage {
 			}
 			Compact(encoderStream);
 			if (insertCount > before) {
-				WriteInteger(decoderInstructions, 0x00, 6, insertCount - reportedInsertCount);
+				// The streams waiting for these entries go on first (their Section Acknowledgments go out first).
+				foreach (long streamId in blockedStreams.ToArray()) {
+					blockedStreams.Remove(streamId);
+					AsyncHelper.RunSync(session.ProcessStreamDataAsync(streamId, CharsetHolder.Empty, 0, 0));
+				}
+				if (insertCount > reportedInsertCount) WriteInteger(decoderInstructions, 0x00, 6, insertCount - reportedInsertCount);
 				reportedInsertCount = insertCount;
 			}
+		}
+
+		/// <summary>True when the next frame in a request stream's buffer is a whole HEADERS frame whose field section
+		/// refers to table entries not received yet (RFC 9204 2.1.2); the stream is taken up again when they come.</summary>
+		public bool IsBlocked(PacketBuffer2 buffer, long streamId) {
+			int start = buffer.e();
+			try {
+				if (buffer.ReadVarInt() != 0x1) return false;
+				long length = buffer.ReadVarInt();
+				if (length < 1 || length > buffer.a()) return false;
+				if (RequiredInsertCount(ReadInteger(buffer, 8)) <= insertCount) return false;
+				if (!blockedStreams.Contains(streamId)) blockedStreams.Add(streamId);
+				return true;
+			}
+			catch (ApiException ex) {
+				if (ex.U() != -1) throw;
+				return false;
+			}
+			finally {
+				buffer.W(start);
+			}
+		}
+
+		private long RequiredInsertCount(long encodedInsertCount) {
+			if (encodedInsertCount == 0) return 0;
+			long maxEntries = maxCapacity / 32;
+			long fullRange = 2 * maxEntries;
+			long maxValue = insertCount + maxEntries;
+			long maxWrapped = (maxValue / fullRange) * fullRange;
+			long required = maxWrapped + encodedInsertCount - 1;
+			if (required > maxValue) required -= fullRange;
+			return required;
 		}
 
 		/// <summary>The peer's decoder stream: acknowledgements of what this side encoded (no dynamic entries are used, so they are read and dropped).</summary>
@@ -239,16 +277,7 @@ namespace CloudStorage {
 		/// <summary>Decodes a field section into name/value pairs; a section that used the dynamic table is acknowledged.</summary>
 		public void C(byte[] block, ObjectList2 headers, long streamId, ByteReader decoderInstructions) {
 			PacketBuffer2 input = new PacketBuffer2(block);
-			long encodedInsertCount = ReadInteger(input, 8);
-			long requiredInsertCount = 0;
-			if (encodedInsertCount > 0) {
-				long maxEntries = maxCapacity / 32;
-				long fullRange = 2 * maxEntries;
-				long maxValue = insertCount + maxEntries;
-				long maxWrapped = (maxValue / fullRange) * fullRange;
-				requiredInsertCount = maxWrapped + encodedInsertCount - 1;
-				if (requiredInsertCount > maxValue) requiredInsertCount -= fullRange;
-			}
+			long requiredInsertCount = RequiredInsertCount(ReadInteger(input, 8));
 			if (requiredInsertCount > insertCount) throw new ApiException(0x200, "QPACK: the field section of stream " + streamId + " needs table entries not yet received.");
 			bool negative = (input.l(input.e()) & 0x80) != 0;
 			long deltaBase = ReadInteger(input, 7);
@@ -281,7 +310,11 @@ namespace CloudStorage {
 					Add(headers, name, ReadString(input, 7));
 				}
 			}
-			if (requiredInsertCount > 0) WriteInteger(decoderInstructions, 0x80, 7, streamId);
+			if (requiredInsertCount > 0) {
+				WriteInteger(decoderInstructions, 0x80, 7, streamId);
+				// The acknowledgment tells the peer these entries came: the next Insert Count Increment counts from here.
+				if (requiredInsertCount > reportedInsertCount) reportedInsertCount = requiredInsertCount;
+			}
 		}
 
 		private static void Add(ObjectList2 headers, string name, string value) { headers.Add(name); headers.Add(value); }

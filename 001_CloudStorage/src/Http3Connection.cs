@@ -466,6 +466,9 @@ namespace CloudStorage
                     // next call.
                     while (buffer.a() > 0)
                     {
+                        // A HEADERS frame whose field section needs table entries still to come waits,
+                        // with what follows it, until the peer's encoder stream brings them.
+                        if (qpack.IsBlocked(buffer, streamId)) break;
                         var frame = Http3Frame.dc(buffer);
                         if (frame == null)
                         {
