@@ -96,6 +96,8 @@ namespace CloudStorage
 				else
 				{
 					this.SentPackets.x(node);
+					// The packet leaves the loss accounting here (it is sent again under a new number).
+					this.sendManager.C.OnPacketRemoved(pO1);
 					return pO1;
 				}
 			}

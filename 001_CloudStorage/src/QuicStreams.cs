@@ -422,6 +422,16 @@ namespace CloudStorage {
 }
 
 namespace CloudStorage {
+	internal partial class QuicConnection {
+		/// <summary>A sent packet that loss detection stops tracking without an ACK or a loss (a PTO resend takes
+		/// it): its bytes are no longer in flight.</summary>
+		internal void OnPacketRemoved(SentPacketInfo info) {
+			ObjectList2 removed = new ObjectList2();
+			removed.Add(info);
+			lossDetector.e(removed);
+		}
+	}
+
 	internal sealed partial class SendManager {
 		/// <summary>The connection whose sent packets this tracks.</summary>
 		internal QuicConnection C;

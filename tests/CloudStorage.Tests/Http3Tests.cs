@@ -37,8 +37,9 @@ namespace CloudStorage.Tests {
       byte[] big = new byte[1500000];
       new Random(19).NextBytes(big);
       File.WriteAllBytes(Path.Combine(dir, "htdocs", "big.bin"), big);
-      int port, retryPort;
+      int port, retryPort, lossyPort;
       Process server = StartServer(dir, "", out port), retryServer = StartServer(dir, "-V ", out retryPort);
+      Process lossyServer = StartServer(dir, "-t 0.1 -r 0.1 ", out lossyPort);
       try {
         await Task.Delay(500);
         string url = "https://localhost:" + port + "/hello.txt";
@@ -72,8 +73,13 @@ namespace CloudStorage.Tests {
         // A server that validates addresses first answers with a Retry: the client starts again with its token.
         http = await Get("https://localhost:" + retryPort + "/hello.txt", owner);
         Assert.Equal("hello over h3", Encoding.UTF8.GetString(http.GetRawBody()));
+
+        // A server that loses a tenth of the packets each way: lost handshake, request and body packets are
+        // detected and sent again, field sections wait for the table entries they need.
+        http = await Get("https://localhost:" + lossyPort + "/big.bin", owner);
+        Assert.Equal(big, http.GetRawBody());
       } finally {
-        foreach (Process p in new[] { server, retryServer }) {
+        foreach (Process p in new[] { server, retryServer, lossyServer }) {
           if (!p.HasExited) p.Kill();
           p.WaitForExit(5000);
         }
