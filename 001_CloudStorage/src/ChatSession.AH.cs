@@ -91,7 +91,7 @@ namespace CloudStorage {
 				}
 			}
 		}
-		/// <summary>The error kept from the last operation.</summary>
-		public ApiException awo { get { return lastError as ApiException; } }
+		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
+		public ApiException awo { get { return GetPendingError() as ApiException; } }
 	}
 }

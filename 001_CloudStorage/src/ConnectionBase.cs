@@ -163,7 +163,7 @@ namespace CloudStorage {
 			if (current == generation) {
 				lock (receiveLock) {
 					Pump();
-					if (heldCount > 0 && receiving && acceptData && !limitReached) {
+					if (heldCount > 0 && receiving && acceptData && owner.QC() && !limitReached) {
 						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
 						heldCount = 0;
 						owner.DeliverData(rest);
@@ -197,7 +197,7 @@ namespace CloudStorage {
 				if (delivering) return;
 				delivering = true;
 				try {
-					while (receiving && acceptData && heldCount > 0) {
+					while (receiving && acceptData && owner.QC() && heldCount > 0) {
 						int used = DeliverNext();
 						if (used == 0) break;
 						heldCount -= used;

@@ -451,8 +451,11 @@ namespace CloudStorage {
 		}
 		private Task ProcessResponseDataAsync(byte[] buffer, int offset, int count, byte[] extra) { return J(buffer, offset, count, extra); }
 
+		/// <summary>A response that was read to the end: its status is checked (redirects, errors).</summary>
+		private void a() { CheckResponseStatus(); }
+
 		/// <summary>Ends the response: closes the LocalFile opened for it (a caller's stream stays open).</summary>
-		private void a() {
+		private void CloseResponseTarget() {
 			IAuthMethod target = ownedTarget;
 			ownedTarget = null;
 			if (target != null) {
@@ -463,10 +466,10 @@ namespace CloudStorage {
 				}
 			}
 		}
-		private void g() { a(); }
-		private void CleanupResponse() { a(); }
+		private void g() { CloseResponseTarget(); }
+		private void CleanupResponse() { CloseResponseTarget(); }
 		private async Task OnTransferCompleteAsync(ApiException error) {
-			a();
+			CloseResponseTarget();
 			if (error != null) D(error);
 		}
 		private async Task OnRequestStreamAsync(ApiException error) {

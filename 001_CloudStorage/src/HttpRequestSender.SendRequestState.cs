@@ -151,11 +151,11 @@ internal partial class HttpRequestSender : FormUploader
                                 Owner.ggq = null;
                             }
                         }
-                        else if (((TransferBase)Owner).k != null && ((TransferBase)Owner).k.Length > 0)
+                        else if (((FormUploader)Owner).k != null && ((FormUploader)Owner).k.Length > 0)
                         {
                             try
                             {
-                                await Owner.D(new StreamAdapter(new FileUploadStream(((TransferBase)Owner).k)), "AttachedFile", true);
+                                await Owner.D(new StreamAdapter(new FileUploadStream(((FormUploader)Owner).k)), "AttachedFile", true);
                             }
                             catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException(IoFailure, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(IoFailure)); }
                         }
@@ -165,7 +165,7 @@ internal partial class HttpRequestSender : FormUploader
                     // chunked mode and only after every body part has been sent.
                     if (Owner.fos)
                     {
-                        await ((TransferBase)Owner).p("0\r\n\r\n", 1);
+                        await ((FormUploader)Owner).p("0\r\n\r\n", 1);
                         Owner.pp("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
@@ -365,11 +365,11 @@ internal partial class HttpRequestSender : FormUploader
                             owner.ggq = null;
                         }
                     }
-                    else if (((TransferBase)owner).k != null && ((TransferBase)owner).k.Length > 0)
+                    else if (((FormUploader)owner).k != null && ((FormUploader)owner).k.Length > 0)
                     {
                         try
                         {
-                            await owner.W(new StreamAdapter(new FileUploadStream(((TransferBase)owner).k)), "AttachedFile", true);
+                            await owner.W(new StreamAdapter(new FileUploadStream(((FormUploader)owner).k)), "AttachedFile", true);
                         }
                         catch (IOException caught_e) {ioError = caught_e;throw new ApiException(ioError, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ioError)); }
                     }

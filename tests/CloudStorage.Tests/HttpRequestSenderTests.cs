@@ -33,7 +33,7 @@ namespace CloudStorage.Tests {
               if (line.StartsWith("Content-Length:", StringComparison.OrdinalIgnoreCase)) length = int.Parse(line.Substring(15).Trim());
             byte[] body = new byte[length];
             for (int read = 0; read < length;) read += stream.Read(body, read, length - read);
-            Requests.Add(head + "\r\n" + Encoding.UTF8.GetString(body));
+            Requests.Add(head + "\r\n\r\n" + Encoding.UTF8.GetString(body));
             string path = head.Split(' ')[1];
             string answer;
             if (path == "/plain") answer = "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nX-Test: yes\r\nContent-Length: 5\r\n\r\nhello";
@@ -72,6 +72,37 @@ namespace CloudStorage.Tests {
 
         await http.GetAsync(server.Url("/chunked"));
         Assert.Equal("abcdefgh", Encoding.UTF8.GetString(http.GetRawBody()));
+        server.Requests.Take();
+
+        http.SetUrl(server.Url("/echo"));
+        http.LF(Encoding.UTF8.GetBytes("name=value"));
+        await http.PostAsync();
+        Assert.EndsWith("\r\n\r\nname=value", server.Requests.Take());
+        Assert.Equal("name=value", Encoding.UTF8.GetString(http.GetRawBody()));
+
+        string file = Path.GetTempFileName();
+        File.WriteAllText(file, "file contents");
+        http.LF(null);
+        http.U(file);
+        await http.PostAsync();
+        Assert.EndsWith("\r\n\r\nfile contents", server.Requests.Take());
+        File.Delete(file);
+        http.U("");
+
+        // A redirect is an error until FollowRedirects (here 1, always) lets the client follow it.
+        var error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/moved")));
+        Assert.Equal(151, error.U());
+        Assert.Contains("302 Found", error.Message);
+        server.Requests.Take();
+        http.SetMaxRedirects(1);
+        await http.GetAsync(server.Url("/moved"));
+        Assert.StartsWith("GET /moved ", server.Requests.Take());
+        Assert.StartsWith("GET /plain ", server.Requests.Take());
+        Assert.Equal("hello", Encoding.UTF8.GetString(http.GetRawBody()));
+
+        error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/missing")));
+        Assert.Equal(151, error.U());
+        Assert.Contains("404 Not Found", error.Message);
       }
     }
   }
