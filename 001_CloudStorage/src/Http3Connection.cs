@@ -136,7 +136,7 @@ namespace CloudStorage
 
         public async Task ShutdownAsync()
         {
-            await gbs.k();
+            await gbs.FlushAsync();
         }
 
         public async Task<string> ExecuteRequestAsync(CommandRequest request)
@@ -466,6 +466,9 @@ namespace CloudStorage
                     // next call.
                     while (buffer.a() > 0)
                     {
+                        // A HEADERS frame whose field section needs table entries still to come waits,
+                        // with what follows it, until the peer's encoder stream brings them.
+                        if (qpack.IsBlocked(buffer, streamId)) break;
                         var frame = Http3Frame.dc(buffer);
                         if (frame == null)
                         {

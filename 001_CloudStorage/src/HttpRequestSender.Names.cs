@@ -487,7 +487,11 @@ namespace CloudStorage {
 		/// <summary>The response body bytes received so far.</summary>
 		internal long th() { return totalBytes; }
 		internal void Lh(string message) { FireSSLStatus(message); }
-		internal Task s(int code, string description) { return FireErrorAsync(code, description); }
+		/// <summary>The QUIC connection is down (the HTTP/3 session reports an error itself first).</summary>
+		internal async Task s(int code, string description) {
+			await HandleStatusAsync(code, description);
+			WakeEventPump();
+		}
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
 		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }

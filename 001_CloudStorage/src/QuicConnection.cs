@@ -11,7 +11,7 @@ namespace CloudStorage
 	/// flight, 3 means Handshake packets have arrived, 4 means connected, and 5 and 7 mean closing
 	/// or closed.
 	/// </summary>
-	internal class QuicConnection : ConnectionBase3
+	internal partial class QuicConnection : ConnectionBase3
 	{
 		#region Fields
 		private ConnectionOptions options = null;
@@ -43,7 +43,7 @@ namespace CloudStorage
 		private long idleTimeoutMs = -1L;
 		private long lastAckElicitingTicks = -1L;
 		private long lastActivity = -1L;
-		private int version = CharsetHolder.awa;
+		private int version = ConnectionBase3.awa;
 		private long initialMaxData = 524288L;
 		private long maxReceiveWindow = 15728640L;
 		private long initialStreamWindow = 524288L;
@@ -952,6 +952,9 @@ namespace CloudStorage
 			// what to send. The pass sends at most one packet.
 			while (connectionState != 0)
 			{
+				// A pass and the processing of a received datagram (ConnectionBase3) do not overlap; while a
+				// datagram is processed, the loop checks the state again (a close received stops it).
+				if (!await sendLock.WaitAsync(50)) continue;
 				QueueBlockedFrames();
 				QueueAckFrames();
 				CheckLossTimer();
@@ -998,6 +1001,7 @@ namespace CloudStorage
 					}
 				}
 
+				sendLock.Release();
 				if (!sent)
 				{
 					// The loop does not sleep while handshake keys are still being used. After
@@ -1843,7 +1847,7 @@ namespace CloudStorage
 			idleTimeoutMs = -1L;
 			lastAckElicitingTicks = -1L;
 			lastActivity = -1L;
-			version = CharsetHolder.awa;
+			version = ConnectionBase3.awa;
 			initialCrypto.T();
 			handshakeCrypto.T();
 			pendingHandshakePackets.Clear();
@@ -1854,18 +1858,22 @@ namespace CloudStorage
 		#region Events
 		public virtual async Task CloseConnectionAsync(int code, string message)
 		{
+			if (sink != null) await sink.SendGoAwayAsync(code, message);
 		}
 
 		public virtual void OnProtocolError(string message, int code, string detail)
 		{
+			if (sink != null) sink.ReportMessage(message, code, detail);
 		}
 
 		public virtual async Task SendCloseFrameAsync(int code, string reason)
 		{
+			if (sink != null) await sink.CloseWithErrorAsync(code, reason);
 		}
 
 		public override void FireError(int code, string message)
 		{
+			if (sink != null) sink.RaiseError(code, message);
 		}
 
 		public override void EnableSending()
@@ -1873,17 +1881,18 @@ namespace CloudStorage
 			canSend = true;
 		}
 
-		public virtual void WriteLog(int level, string message, string category) { }
-		public virtual void OnStreamCreated(long streamId) { }
+		public virtual void WriteLog(int level, string message, string category) { if (sink != null) sink.WriteQuicLog(level, message, category); }
+		public virtual void OnStreamCreated(long streamId) { if (sink != null) sink.OnStreamCreated(streamId); }
 		public virtual void OnStreamDataReceived(long streamId) { }
 
 		public virtual async Task ReceiveStreamDataAsync(long streamId, byte[] data, int offset, int length)
 		{
+			if (sink != null) await sink.ProcessStreamDataAsync(streamId, data, offset, length);
 		}
 
-		public virtual void OnStreamClosed(long streamId) { }
-		public virtual void OnMessage(string message) { }
-		public virtual void OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept) { }
+		public virtual void OnStreamClosed(long streamId) { if (sink != null) sink.OnStreamClosed(streamId); }
+		public virtual void OnMessage(string message) { if (sink != null) sink.FireSSLStatus(message); }
+		public virtual void OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept) { if (sink != null) sink.FireSSLServerAuthentication(data, label, name, value, accept); }
 		public virtual void OnTlsEvent(string name, byte[] data, string label, string value, string detail, bool[] accept) { }
 		public virtual void OnSettingChanged(string name, string value) { }
 		public virtual void OnConfigurationEvent(string name, string label, string value, int[] codes, string[] names, string[] values, string[] details) { }
