@@ -21,7 +21,7 @@ namespace CloudStorage {
 			void Log(int level, string message, string logType);
 		}
 
-		private readonly SocketConnection connection;
+		private readonly ConnectionBase connection;
 		/// <summary>0 closed, 1 connecting, 2 connected, 3 closing.</summary>
 		private int connectionState;
 		private int connectMode;
@@ -67,7 +67,7 @@ namespace CloudStorage {
 		private object asz;
 		private readonly EventPoster bhe;
 		/// <summary>The firewall (proxy tunnel) settings; HttpRequestSender sets them from its proxy.</summary>
-		internal FirewallData bgs;
+		internal FirewallData bgs = new FirewallData();
 		/// <summary>The state after the last connection event.</summary>
 		internal int biq;
 
@@ -146,6 +146,13 @@ namespace CloudStorage {
 			events.Release();
 		}
 
+		/// <summary>Data in of which count bytes are valid (bji); the buffer may be longer when mO is set.</summary>
+		internal void DeliverData(byte[] data, int count) {
+			bji = count;
+			DeliverData(data);
+			events.Release();
+		}
+
 		/// <summary>Data in: while a tunnel is negotiated it goes to the firewall reader, else to the listener.</summary>
 		internal void DeliverData(byte[] data) {
 			if (firewallState == 1 || firewallState == 2 || firewallState == 3 || firewallState == 5 || firewallState == 7) {
@@ -171,6 +178,7 @@ namespace CloudStorage {
 				return;
 			}
 			bytesReceived += data.Length;
+			if (TakeWantedLine(data)) return;
 			AsyncHelper.J(SendBytesAsync(data, connection.GetLineMode()));
 		}
 
