@@ -458,7 +458,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void BuildQueryString(string url, TextBuffer2 result)
   {
     result.S(url);
-    result.I();
+    result.x();
 
     int queryStart = result.eM('?');
     if (queryStart > -1) {

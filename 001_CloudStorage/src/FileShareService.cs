@@ -973,7 +973,7 @@ namespace CloudStorage {
 
 	builder = url;
 	builder.S(tag);
-	builder.I();
+	builder.x();
 	for (i = 0; i < queryParams.Count; i++) {
 		entry = (QueryParam)queryParams[i];
 		AddHeader(entry.x(), entry.I());

@@ -28,7 +28,7 @@ namespace CloudStorage {
 			key = accessKey ?? "";
 		}
 
-		/// <summary>The body length of the next request, when the body is not in the header list.</summary>
+		/// <summary>The body length of the next signed request, when the body is not in the header list.</summary>
 		public void n(long length) { contentLength = length; }
 
 		/// <summary>The last string that was signed.</summary>
@@ -51,6 +51,8 @@ namespace CloudStorage {
 				headers.Add(new Header("x-ms-date", DateTime.UtcNow.ToString("R", CultureInfo.InvariantCulture)));
 			string length = Find(headers, "Content-Length");
 			if (length == null && contentLength > 0) length = contentLength.ToString(CultureInfo.InvariantCulture);
+			// The length set by n() is the next request's only.
+			contentLength = -1;
 			if (length == "0") length = "";
 			StringBuilder s = new StringBuilder();
 			s.Append(method.ToUpperInvariant()).Append('\n');
