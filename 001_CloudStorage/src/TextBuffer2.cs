@@ -140,9 +140,9 @@ namespace CloudStorage {
 		public void Y() { x(); }
 		/// <summary>Lower case (callers compare lower-cased copies).</summary>
 		public void b() { S(sb.ToString().ToLowerInvariant()); }
-		/// <summary>Replaces a leading prefix with replacement.</summary>
-		public void r(string prefix, string replacement) {
-			if (!string.IsNullOrEmpty(prefix) && eQ(prefix)) { sb.Remove(0, prefix.Length); sb.Insert(0, replacement); }
+		/// <summary>Replaces every occurrence of text with replacement (URL placeholders, path separators).</summary>
+		public void r(string text, string replacement) {
+			if (!string.IsNullOrEmpty(text)) sb.Replace(text, replacement ?? "");
 		}
 		/// <summary>URL-decodes the text in place.</summary>
 		public void T() { S(TextFormat.UrlDecode(sb.ToString())); }
