@@ -15,6 +15,10 @@ namespace CloudStorage.Tests {
       try {
         var blob = new Azureblob { Account = AzuriteBlob.Account, AccessKey = azurite.Key };
         blob.CreateContainer("batches").GetAwaiter().GetResult();
+        var containers = new System.Collections.Generic.List<string>();
+        blob.OnContainerList += (s, e) => containers.Add(e.Name);
+        blob.ListContainers().GetAwaiter().GetResult();
+        Assert.Contains("batches", containers);
         blob.Container = "batches";
         blob.BlobData = "page 1 of batch 7";
         blob.PutBlob("Batch 7/page1.txt").GetAwaiter().GetResult();
