@@ -5,6 +5,7 @@ using Xunit;
 
 namespace CloudStorage.Tests {
   // The public Azureblob component against its own Azurite (AzuriteBlob), its client pointed there by CloudStorageAzureBlobURL.
+  [Collection("Async HTTP clients")]
   public class AzureblobComponentTests : IClassFixture<AzuriteBlob> {
     readonly AzuriteBlob azurite;
     public AzureblobComponentTests(AzuriteBlob azurite) { this.azurite = azurite; }
