@@ -1,0 +1,220 @@
+using System;
+using System.Globalization;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading.Tasks;
+
+// The types that WasabiStorage.API.Net.cs (part WAS, issue 21) names and no file declares, written from
+// their uses there: uv<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
+// requests, the XML answer selected by path), its bucket/object/part entry records uS, uN, uq, the
+// owner's event sink vg, the compliance settings yy (bucket) and yv (object), and the XML writer TT.
+namespace CloudStorage {
+	/// <summary>The base of an S3-compatible client: bucket (htl) and object URLs on the provider's endpoint,
+	/// requests signed with AWS Signature V4 from its credentials, the XML answers read by path (b, T, I, g),
+	/// and the bucket, object and part lists whose entries the client creates (Gf, Gm, GQ).</summary>
+	internal abstract class uv<TBucket, TObject, TPart> : XmlResponseBase {
+		/// <summary>The bucket the object calls work on.</summary>
+		protected internal readonly TextBuffer2 htl = new TextBuffer2();
+		/// <summary>A rename may replace an object that is there (OverwriteOnRename).</summary>
+		protected internal new bool j = true;
+		private readonly int provider;
+		private readonly RequestSigner signer;
+		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
+
+		protected uv(object owner, object context, int provider) : base(owner, context) {
+			this.provider = provider;
+			signer = new RequestSigner(this);
+		}
+
+		/// <summary>A new bucket, object and part entry.</summary>
+		protected internal abstract TBucket Gf();
+		protected internal abstract TObject Gm();
+		protected internal abstract TPart GQ();
+		/// <summary>The bucket, object and part lists.</summary>
+		protected internal abstract ObjectList2 GX();
+		protected internal abstract ObjectList2 Gc();
+		protected internal abstract ObjectList2 Gt();
+		/// <summary>A part of a multipart upload listed (the PartList event).</summary>
+		public new abstract void k(int partNumber, string eTag, string lastModified, long size, string uploadId, string key, string storageClass);
+
+		/// <summary>The settings of the S3 client: Bucket, AccessKey, SecretKey, Region and URL (the endpoint);
+		/// the rest go to the transfer settings.</summary>
+		protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
+			if (request.H("Bucket")) { if (request.a()) return htl.K(); htl.S(request.U()); return ""; }
+			if (request.H("AccessKey")) { if (request.a()) return accessKey; accessKey = request.U() ?? ""; return ""; }
+			if (request.H("SecretKey")) { if (request.a()) return ""; secretKey = request.U() ?? ""; return ""; }
+			if (request.H("Region")) { if (request.a()) return region; region = request.U() ?? ""; return ""; }
+			if (request.H("URL")) { if (request.a()) return ServiceUrl(); url = (request.U() ?? "").TrimEnd('/'); return ""; }
+			return await base.ExecuteBaseRequestAsync(request);
+		}
+
+		/// <summary>The endpoint: the URL set, else the provider's for the region (3: Wasabi).</summary>
+		private string ServiceUrl() {
+			if (url.Length > 0) return url;
+			switch (provider) {
+				case 1: return "https://" + region + ".digitaloceanspaces.com";
+				case 2: return "https://storage.googleapis.com";
+				case 3: return region == "us-east-1" ? "https://s3.wasabisys.com" : "https://s3." + region + ".wasabisys.com";
+				default: return region == "us-east-1" ? "https://s3.amazonaws.com" : "https://s3." + region + ".amazonaws.com";
+			}
+		}
+
+		/// <summary>A bucket must be set before an object call.</summary>
+		protected internal void qa() {
+			if (htl.W() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
+		}
+
+		/// <summary>The URL of an object in a bucket (path style, the key's segments URL-encoded); an empty path is the bucket.</summary>
+		protected internal void e(string bucket, string path, TextBuffer2 result) {
+			StringBuilder address = new StringBuilder(ServiceUrl()).Append('/').Append(Uri.EscapeDataString(bucket ?? ""));
+			if (!string.IsNullOrEmpty(path)) {
+				address.Append('/');
+				address.Append(string.Join("/", Array.ConvertAll(path.TrimStart('/').Split('/'), Uri.EscapeDataString)));
+			}
+			result.S(address.ToString());
+		}
+
+		/// <summary>The object data of the next upload; when it is empty the local file (SetLocalFile) is sent.</summary>
+		protected internal new readonly ByteBuffer2 A = new ByteBuffer2();
+
+		/// <summary>Sends the object content (A, else the local file) to a URL with a method.</summary>
+		protected internal Task C(string address, int method, ByteBuffer2 data) {
+			byte[] content = data.r() > 0 || GetLocalFile().Length == 0 ? data.b() : System.IO.File.ReadAllBytes(GetLocalFile());
+			return SendChunkAsync(address, method, content, -1, true);
+		}
+
+		/// <summary>One signed request: the query (AdditionalHeaders; a parameter without value is a sub-resource
+		/// such as "?compliance") joins the URL, then x-amz-date, x-amz-content-sha256 and Authorization are added.</summary>
+		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) {
+			if (data == null) data = CharsetHolder.awa;
+			if (length < 0 || length > data.Length) length = data.Length;
+			ObjectList query = new ObjectList(), headers = new ObjectList();
+			StringBuilder address = new StringBuilder(command);
+			for (int index = 0; index < AdditionalHeaders.Count; index++) {
+				QueryParam param = (QueryParam)AdditionalHeaders[index];
+				query.Add(new NameValuePair(param.x(), param.I()));
+				address.Append(index == 0 && command.IndexOf('?') < 0 ? '?' : '&').Append(Uri.EscapeDataString(param.x()));
+				if (param.I().Length > 0) address.Append('=').Append(Uri.EscapeDataString(param.I()));
+			}
+			AdditionalHeaders.Clear();
+			for (int index = 0; index < RequestHeaders.Count; index++) {
+				QueryParam header = (QueryParam)RequestHeaders[index];
+				headers.Add(new NameValuePair(header.x(), header.I()));
+			}
+			TextBuffer2 methodName = new TextBuffer2();
+			WriteHttpMethod(expectedCode, methodName);
+			string payloadHash;
+			using (SHA256 sha = SHA256.Create()) payloadHash = RequestSigner.Hex(sha.ComputeHash(data, 0, length));
+			TextBuffer authorization = new TextBuffer();
+			signer.SetCredentials(accessKey, secretKey, "s3");
+			signer.Sign(false, methodName.K(), region, address.ToString(), query, headers, payloadHash, authorization);
+			for (int index = 0; index < headers.Count; index++) {
+				NameValuePair header = (NameValuePair)headers[index];
+				if (header.GetName().StartsWith("x-amz-", StringComparison.Ordinal)) AddRequestHeader(header.GetName(), header.GetValue());
+			}
+			AddRequestHeader("Authorization", authorization.GetText());
+			return base.SendChunkAsync(address.ToString(), expectedCode, data, length, flag);
+		}
+
+		/// <summary>Selects an XML path of the answer when it is there.</summary>
+		protected internal Task<bool> b(string path) { return C(path, new TextBuffer2()); }
+		/// <summary>Selects an XML path of the answer when it is there (a field of a selected element).</summary>
+		protected internal new Task<bool> T(string path) { return C(path, new TextBuffer2()); }
+		/// <summary>The selected element's text.</summary>
+		protected internal string I() { return GetNodeText(); }
+		/// <summary>The selected element's text as a number (-1 when it is none).</summary>
+		protected internal int g() {
+			int value;
+			return int.TryParse(GetNodeText(), NumberStyles.Integer, CultureInfo.InvariantCulture, out value) ? value : -1;
+		}
+	}
+
+	/// <summary>A bucket of the bucket list.</summary>
+	internal sealed class uS { }
+	/// <summary>An object of the object list.</summary>
+	internal sealed class uN { }
+	/// <summary>A part of the part list of a multipart upload.</summary>
+	internal sealed class uq { }
+
+	/// <summary>The owner of a Wasabi client that takes its events.</summary>
+	internal interface vg {
+		void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt);
+		void FirePartList(int partNumber, string eTag, string lastModified, long size, string uploadId, string key, string storageClass);
+	}
+
+	/// <summary>A bucket's compliance settings (BucketComplianceConfiguration).</summary>
+	internal sealed class yy {
+		private string status = "", lockTime = "", isLocked = "", conditionalHold = "", deleteAfterRetention = "";
+		private int retentionDays = -1;
+
+		/// <summary>Clears every setting (retention days unset: -1).</summary>
+		public void U() {
+			status = lockTime = isLocked = conditionalHold = deleteAfterRetention = "";
+			retentionDays = -1;
+		}
+		/// <summary>Status ("enabled"/"disabled").</summary>
+		public void a(string value) { status = value ?? ""; }
+		public string b() { return status; }
+		/// <summary>LockTime ("off" or a date).</summary>
+		public void r(string value) { lockTime = value ?? ""; }
+		public string T() { return lockTime; }
+		/// <summary>IsLocked, as read.</summary>
+		public void b(string value) { isLocked = value ?? ""; }
+		/// <summary>RetentionDays (-1: unset).</summary>
+		public void l(int value) { retentionDays = value; }
+		public int r() { return retentionDays; }
+		/// <summary>ConditionalHold.</summary>
+		public void W(string value) { conditionalHold = value ?? ""; }
+		public string v() { return conditionalHold; }
+		/// <summary>DeleteAfterRetention.</summary>
+		public void U(string value) { deleteAfterRetention = value ?? ""; }
+		public string I() { return deleteAfterRetention; }
+	}
+
+	/// <summary>An object's compliance settings (ObjectComplianceConfiguration).</summary>
+	internal sealed class yv {
+		private string retentionTime = "", conditionalHold = "", legalHold = "", sha256 = "";
+
+		/// <summary>Clears every setting.</summary>
+		public void C() { retentionTime = conditionalHold = legalHold = sha256 = ""; }
+		/// <summary>RetentionTime.</summary>
+		public void C(string value) { retentionTime = value ?? ""; }
+		public string e() { return retentionTime; }
+		/// <summary>ConditionalHold.</summary>
+		public void p(string value) { conditionalHold = value ?? ""; }
+		public string b() { return conditionalHold; }
+		/// <summary>LegalHold.</summary>
+		public void U(string value) { legalHold = value ?? ""; }
+		public string o() { return legalHold; }
+		/// <summary>SHA256, as read.</summary>
+		public void b(string value) { sha256 = value ?? ""; }
+	}
+
+	/// <summary>Writes a small XML document: elements opened, text elements, elements closed.</summary>
+	internal sealed class TT {
+		private readonly StringBuilder text = new StringBuilder();
+		private string lastValue = "";
+
+		/// <summary>Starts a document, with the XML declaration or without.</summary>
+		public void K(bool declaration) {
+			text.Length = 0;
+			lastValue = "";
+			if (declaration) text.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
+		}
+		/// <summary>Opens an element.</summary>
+		public void r(string name) { text.Append('<').Append(name).Append('>'); }
+		/// <summary>Closes an element.</summary>
+		public void D(string name) { text.Append("</").Append(name).Append('>'); }
+		/// <summary>An element with text.</summary>
+		public void b(string name, string value) {
+			lastValue = value ?? "";
+			text.Append('<').Append(name).Append('>').Append(System.Security.SecurityElement.Escape(lastValue)).Append("</").Append(name).Append('>');
+		}
+		/// <summary>An element with a number.</summary>
+		public void T(string name, int value) { b(name, value.ToString(CultureInfo.InvariantCulture)); }
+		/// <summary>The last value written is this one (case ignored).</summary>
+		public bool eJ(string value) { return string.Equals(lastValue, value, StringComparison.OrdinalIgnoreCase); }
+		/// <summary>The document.</summary>
+		public string K() { return text.ToString(); }
+	}
+}
