@@ -173,7 +173,7 @@ namespace CloudStorage
             cwe.Clear();
             cwe.Add(fileInfo);
             cwf.Clear();
-            FireFileList(fileInfo.l(), fileInfo.F(), fileInfo.v(), fileInfo.e(), fileInfo.a(), fileInfo.q(), fileInfo.o(), fileInfo.D(), fileInfo.T());
+            FireFileList(fileInfo.F(), fileInfo.l(), fileInfo.v(), fileInfo.e(), fileInfo.a(), fileInfo.q(), fileInfo.o(), fileInfo.T(), fileInfo.D());
             j("/json/fileInfo", fileInfo.v(), fileInfo.l(), cwf);
         }
 

@@ -49,7 +49,7 @@ namespace CloudStorage
 
                 // Without an explicit content type "b2/x-auto" is sent, which asks the service to
                 // choose the type itself.
-                SetContentType(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
+                GN(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
 
                 AddRequestHeaderIfNotEmpty("X-Bz-Info-src_last_modified_millis", srcLastModified_.Value);
 
@@ -67,7 +67,7 @@ namespace CloudStorage
                     // before each value is appended.
                     valueBuilder.Reset();
                     valueBuilder.CatEncoded(currentInfo.GetValue());
-                    AddRequestHeader(ExtraBuffer.Value, valueBuilder.Value());
+                    AddRequestHeader(ExtraBuffer.Value(), valueBuilder.Value());
                 }
 
                 intOperation = 2;
@@ -85,7 +85,7 @@ namespace CloudStorage
             }
 
             ((ClientBase)this).SetJsonPath("/json/fileId");
-            fileId = GetFileId();
+            fileId = ReadStringValue();
 
             return fileId;
         }
@@ -165,7 +165,7 @@ namespace CloudStorage
             // The Range header is added only when a byte range has been set; without it the whole
             // file is requested.
             BuildRangeHeader(ExtraBuffer);
-            AddRequestHeaderIfNotEmpty("Range", ExtraBuffer.Value);
+            AddRequestHeaderIfNotEmpty("Range", ExtraBuffer.Value());
 
             try 
             {
@@ -322,7 +322,7 @@ namespace CloudStorage
                             // The next file id is appended after the name with the same marker
                             // that the continuation branch above splits on.
                             lastObjectKey_.Cat("<#[|]#>");
-                            lastObjectKey_.Cat(GetFileId());
+                            lastObjectKey_.Cat(ReadStringValue());
                         }
                     }
                     else 

@@ -1,7 +1,7 @@
 namespace CloudStorage {
     using System.Threading.Tasks;
 
-    internal sealed class BucketClient : B2Api {
+    internal sealed partial class BucketClient : B2Api {
         public bool IsTransactionOpen;
         private TextBuffer2 pathBuffer = new TextBuffer2();
         private DateTimeFormatter dateFormatter = new DateTimeFormatter();

@@ -1,0 +1,31 @@
+using System.Threading.Tasks;
+
+namespace CloudStorage {
+	/// <summary>
+	/// BucketClient's second names for the B2Api calls and settings it uses (part B2, issue 21): the bucket list
+	/// (l, pV), a file's versions deleted (r), a download by name (p), a listing's delimiter (e), prefix (g) and
+	/// cursor (U, o, ph), the file list (K) and its pages (pA names, pI unfinished large files), a bucket created (t)
+	/// or deleted (pO), an upload (H), an unfinished large file cancelled (pq), a file version deleted (pe), and
+	/// whether a file is there (F).
+	/// </summary>
+	internal sealed partial class BucketClient {
+		private ObjectList2 l() { return GetHeaders(); }
+		private Task pV() { return UpdateBucketAsync(); }
+		private Task r(string bucketId, string fileName) { return GetFileInfoAsync(bucketId, fileName); }
+		private new Task p(string bucketName, string fileName) { return CopyFileAsync(bucketName, fileName); }
+		private new void e(string value) { delimiter.S(value); }
+		private new void g(string value) { prefix.S(value); }
+		private new void U(string value) { nameCursor.S(value); }
+		private new string o() { return nameCursor.K(); }
+		private string ph() { return nameCursor.K(); }
+		private new ObjectList2 K() { return GetFiles(); }
+		private Task pA(string bucketId) { return GetPartUploadUrlAsync(bucketId); }
+		private Task pI(string bucketId) { return SendRequestAsync(bucketId); }
+		private new Task<string> t(string bucketName, string bucketType) { return GetUploadUrlAsync(bucketName, bucketType); }
+		private Task<string> H(string bucketId, string fileName) { return ResolveUrlAsync(bucketId, fileName); }
+		private Task pq(string fileId) { return GetBucketAsync(fileId); }
+		private Task pe(string fileId) { return DeleteFileVersion(fileId); }
+		private Task pO(string bucketId) { return HideFileAsync(bucketId); }
+		private Task<bool> F(string bucketName, string fileName) { return TryAuthorizeAsync(bucketName, fileName); }
+	}
+}
