@@ -96,7 +96,7 @@ namespace CloudStorage {
 		private void a(string value, string separator, StringList2 values) { ParseValues(value, separator, values); }
 		private Task a(string url, string authorization) { return ValidateUploadAsync(url, authorization); }
 		private int x(string method, int defaultMethod) { return ParseHttpMethod(method, defaultMethod); }
-		private void eh() { ResetRequestState(); }
+		private new void eh() { ResetRequestState(); }
 		private void ce(TextBuffer2 body) { ReadBodyText(body); }
 		private Task Gs(TextBuffer2 body) { return ParseResponseAsync(body); }
 		/// <summary>The selected message is empty.</summary>

@@ -62,7 +62,7 @@ namespace CloudStorage {
                     int dash = range.ed("-");
                     if (dash > 0) {
                         range.C(dash + 1);
-                        base.o = range.a() + 1L;
+                        StartByte = range.a() + 1L;
                         return 0;
                     }
                 }

@@ -437,13 +437,13 @@ namespace CloudStorage
 		public override System.Threading.Tasks.Task ConnectAsync()
 		{
 			ConnectState stateMachine = new ConnectState();
-			stateMachine.eeb = -1;
-			stateMachine.W = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-			stateMachine.m = this;
-			stateMachine.W.Start(ref stateMachine);
+			stateMachine.State = -1;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+			stateMachine.Client = this;
+			stateMachine.Builder.Start(ref stateMachine);
 			// The Task is read from the builder after Start, through the same variable that Start
 			// was given by reference.
-			return stateMachine.W.Task;
+			return stateMachine.Builder.Task;
 		}
 
 		/// <summary>
@@ -453,36 +453,36 @@ namespace CloudStorage
 		protected internal override System.Threading.Tasks.Task<string> ProcessRequestAsync(CommandRequest request)
 		{
 			PropertyGetterState stateMachine = new PropertyGetterState();
-			stateMachine.l = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-			stateMachine.eed = -1;
-			stateMachine.eee = this;
-			stateMachine.u = request;
-			stateMachine.l.Start(ref stateMachine);
-			return stateMachine.l.Task;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+			stateMachine.State = -1;
+			stateMachine.Client = this;
+			stateMachine.Request = request;
+			stateMachine.Builder.Start(ref stateMachine);
+			return stateMachine.Builder.Task;
 		}
 
 		public System.Threading.Tasks.Task UploadFileAsync(string localPath, string remotePath)
 		{
 			ResourceIdCheckState stateMachine = new ResourceIdCheckState();
-			stateMachine.K = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-			stateMachine.U = -1;
-			stateMachine.J = this;
-			stateMachine.n = localPath;
-			stateMachine.L = remotePath;
-			stateMachine.K.Start(ref stateMachine);
-			return stateMachine.K.Task;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+			stateMachine.State = -1;
+			stateMachine.Client = this;
+			stateMachine.ResourceId = localPath;
+			stateMachine.Value = remotePath;
+			stateMachine.Builder.Start(ref stateMachine);
+			return stateMachine.Builder.Task;
 		}
 
 		public System.Threading.Tasks.Task DownloadFileAsync(string source, string destination)
 		{
 			UpdateResourceState stateMachine = new UpdateResourceState();
-			stateMachine.R = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-			stateMachine.J = -1;
-			stateMachine.eeh = this;
-			stateMachine.k = source;
-			stateMachine.A = destination;
-			stateMachine.R.Start(ref stateMachine);
-			return stateMachine.R.Task;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+			stateMachine.State = -1;
+			stateMachine.Client = this;
+			stateMachine.Key = source;
+			stateMachine.Value = destination;
+			stateMachine.Builder.Start(ref stateMachine);
+			return stateMachine.Builder.Task;
 		}
 
 		/// <summary>
@@ -492,25 +492,25 @@ namespace CloudStorage
 		public System.Threading.Tasks.Task<string> ExportDocumentAsync(string resourceId, int offset, int length, string format)
 		{
 			CreatePermissionResultState stateMachine = new CreatePermissionResultState();
-			stateMachine.X = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-			stateMachine.eei = -1;
-			stateMachine.eej = this;
-			stateMachine.k = resourceId;
-			stateMachine.f = offset;
-			stateMachine.E = length;
-			stateMachine.A = format;
-			stateMachine.X.Start(ref stateMachine);
-			return stateMachine.X.Task;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+			stateMachine.State = -1;
+			stateMachine.Client = this;
+			stateMachine.DriveId = resourceId;
+			stateMachine.Role = offset;
+			stateMachine.PermissionType = length;
+			stateMachine.Email = format;
+			stateMachine.Builder.Start(ref stateMachine);
+			return stateMachine.Builder.Task;
 		}
 
 		public System.Threading.Tasks.Task RefreshTokenAsync()
 		{
 			RefreshCredentialsStateMachine stateMachine = new RefreshCredentialsStateMachine();
-			stateMachine.R = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-			stateMachine.W = -1;
-			stateMachine.k = this;
-			stateMachine.R.Start(ref stateMachine);
-			return stateMachine.R.Task;
+			stateMachine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+			stateMachine.State = -1;
+			stateMachine.Client = this;
+			stateMachine.Builder.Start(ref stateMachine);
+			return stateMachine.Builder.Task;
 		}
 
 		public System.Threading.Tasks.Task<string> CreateFolderAsync(string name, string parentPath, string parentId)

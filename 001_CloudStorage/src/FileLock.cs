@@ -5,7 +5,7 @@ namespace CloudStorage
 	/// <summary>
 	/// Lock record whose numeric fields use -1 to mean not set.
 	/// </summary>
-	internal sealed class FileLock
+	internal sealed partial class FileLock
 		: System.ICloneable
 	{
 		private TextBuffer2 owner = new TextBuffer2();

@@ -6,7 +6,7 @@ namespace CloudStorage
 	/// Mutable record of one request: target, credentials, body, progress and flags for paused,
 	/// done and canceled.
 	/// </summary>
-	internal sealed class UploadRequest
+	internal sealed partial class UploadRequest
 		: System.ICloneable
 	{
 		private TextBuffer2 url = new TextBuffer2();

@@ -5,7 +5,7 @@ namespace CloudStorage
 	/// <summary>
 	/// Display settings: caption, footer, notes, an enabled flag, level and size.
 	/// </summary>
-	internal sealed class UploadWindow
+	internal sealed partial class UploadWindow
 		: System.ICloneable
 	{
 		private TextBuffer2 caption = new TextBuffer2();
