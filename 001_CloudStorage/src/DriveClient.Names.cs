@@ -153,6 +153,10 @@ namespace CloudStorage {
 		private Task ParseDrives() { return LoadSharedDrivesAsync(); }
 		private Task WritePropertyAsync(string name, bool value) { return R(name, value); }
 
+		/// <summary>Each fragment of a resumable upload (TransferBase.TransferFileAsync) goes to the session URL through
+		/// DownloadAsync's machine (ChunkUploadStateMachine: UploadBlockAsync), which moves StartByte on.</summary>
+		protected internal override Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) { return DownloadAsync(fragment, totalLength); }
+
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
 			if (!ResponseJson.cU(path)) return "";
