@@ -174,7 +174,7 @@ namespace CloudStorage
             cwe.Add(fileInfo);
             cwf.Clear();
             FireFileList(fileInfo.F(), fileInfo.l(), fileInfo.v(), fileInfo.e(), fileInfo.a(), fileInfo.q(), fileInfo.o(), fileInfo.T(), fileInfo.D());
-            j("/json/fileInfo", fileInfo.v(), fileInfo.l(), cwf);
+            j("/json/fileInfo", fileInfo.F(), fileInfo.l(), cwf);
         }
 
         // getDownloadAuthorization method of the B2Api class.
