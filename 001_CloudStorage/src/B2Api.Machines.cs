@@ -41,7 +41,9 @@ namespace CloudStorage {
 				owner.Reset();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class PropertyResolveStateMachine : IAsyncStateMachine {
@@ -74,7 +76,9 @@ namespace CloudStorage {
 				builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CancelLargeFileStateMachine : IAsyncStateMachine {
@@ -106,7 +110,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class AddFileEntryStateMachine : IAsyncStateMachine {
@@ -139,7 +145,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SendWithHeadersStateMachine : IAsyncStateMachine {
@@ -172,7 +180,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class AuthorizeAccountStateMachine2 : IAsyncStateMachine {
@@ -203,7 +213,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FinishLargeFileStateMachine : IAsyncStateMachine {
@@ -235,7 +247,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CopyFileStateMachine : IAsyncStateMachine {
@@ -270,7 +284,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CopyPartStateMachine : IAsyncStateMachine {
@@ -304,7 +320,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CreateKeyStateMachine : IAsyncStateMachine {
@@ -341,7 +359,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CreateBucketStateMachine : IAsyncStateMachine {
@@ -375,7 +395,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class DeleteKeyOperation : IAsyncStateMachine {
@@ -407,7 +429,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class DeleteBucketOperation : IAsyncStateMachine {
@@ -439,7 +463,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class DeleteAllFileVersionsOperation : IAsyncStateMachine {
@@ -472,7 +498,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class DownloadFileByNameOperation : IAsyncStateMachine {
@@ -505,7 +533,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class DownloadFileByIdOperation : IAsyncStateMachine {
@@ -537,7 +567,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class GetDownloadAuthorizationOperation : IAsyncStateMachine {
@@ -572,7 +604,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class GetFileInfoOperation : IAsyncStateMachine {
@@ -604,7 +638,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class HideFileOperation : IAsyncStateMachine {
@@ -638,7 +674,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListBucketsState : IAsyncStateMachine {
@@ -669,7 +707,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class LookupBucketState : IAsyncStateMachine {
@@ -701,7 +741,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class LookupBucketPageState : IAsyncStateMachine {
@@ -733,7 +775,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class LookupBucketListState : IAsyncStateMachine {
@@ -765,7 +809,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UploadPartState : IAsyncStateMachine {
@@ -797,7 +843,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SendRequestState : IAsyncStateMachine {
@@ -831,7 +879,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class StartLargeFileState : IAsyncStateMachine {
@@ -865,7 +915,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UpdateBucketState : IAsyncStateMachine {
@@ -899,7 +951,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class GetFileIdState : IAsyncStateMachine {
@@ -933,7 +987,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UploadPartState2 : IAsyncStateMachine {
@@ -966,7 +1022,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SendFileInfoState : IAsyncStateMachine {
@@ -999,7 +1057,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class WaitForAuthState : IAsyncStateMachine {
@@ -1030,7 +1090,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SetRangeState : IAsyncStateMachine {
@@ -1063,7 +1125,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FileExistsState : IAsyncStateMachine {
@@ -1097,7 +1161,9 @@ namespace CloudStorage {
 				Builder.SetResult(result);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class GetFileInfoState : IAsyncStateMachine {
@@ -1130,7 +1196,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListFileNamesState : IAsyncStateMachine {
@@ -1163,7 +1231,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>The ids of every version of a file name in a bucket (b2_list_file_versions).</summary>
@@ -1231,7 +1301,9 @@ namespace CloudStorage {
 				c.ResetRequestState();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>One page of the parts of an unfinished large file (b2_list_parts).</summary>
@@ -1284,7 +1356,9 @@ namespace CloudStorage {
 				if (!await c.a("/json/nextPartNumber", true, StartPartNumber)) StartPartNumber.D();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the account from the b2_authorize_account answer.</summary>
@@ -1331,7 +1405,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListKeysStateMachine : IAsyncStateMachine {
@@ -1362,7 +1438,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the buckets of a b2_list_buckets answer.</summary>
@@ -1413,7 +1491,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the files of a b2_list_file_names, b2_list_file_versions or b2_list_unfinished_large_files answer.</summary>
@@ -1462,7 +1542,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads a file object of the answer (at the path Json) into a file record.</summary>
@@ -1510,7 +1592,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the parts of a b2_list_parts answer into PartList (PartList events when IsFirstPage: a listing for the caller).</summary>
@@ -1559,7 +1643,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Gets an upload URL and its authorization token.</summary>
@@ -1608,7 +1694,9 @@ namespace CloudStorage {
 				TokenRequest.S(c.Text("/json/authorizationToken"));
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Uploads a file larger than SimpleUploadLimit as a B2 large file.</summary>
@@ -1674,7 +1762,9 @@ namespace CloudStorage {
 				return fileId;
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Uploads a whole file (or one part) to an upload URL.</summary>
@@ -1720,7 +1810,9 @@ namespace CloudStorage {
 				await c.WriteBytesAsync(fileName, 2, data, data.Length, preserveTimestamp);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Sends one fragment of a large file (TransferBase.SendFragmentAsync).</summary>
@@ -1772,7 +1864,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 	}
 }

@@ -61,7 +61,9 @@ namespace CloudStorage {
 				return c.Text("/json/id");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { m.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Creates a folder (files.create).</summary>
@@ -117,7 +119,9 @@ namespace CloudStorage {
 				return c.Text("/json/id");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { E.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Creates a shared drive (drives.create).</summary>
@@ -167,7 +171,9 @@ namespace CloudStorage {
 				return c.Text("/json/id");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { M.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Deletes a revision of a file (revisions.delete).</summary>
@@ -208,7 +214,9 @@ namespace CloudStorage {
 				await c.SendCommandAsync("/drive/v3/files/" + Uri.EscapeDataString(eeq) + "/revisions/" + Uri.EscapeDataString(c.userAgent.K()), 6, "");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { J.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Deletes a shared drive (drives.delete).</summary>
@@ -248,7 +256,9 @@ namespace CloudStorage {
 				await c.SendCommandAsync("/drive/v3/drives/" + Uri.EscapeDataString(l), 6, "");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { M.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Downloads a file (files.get alt=media, or files.export).</summary>
@@ -298,7 +308,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { C.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Empties the trash (files.emptyTrash).</summary>
@@ -335,7 +347,9 @@ namespace CloudStorage {
 				await c.SendCommandAsync("/drive/v3/files/trash", 6, "");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { eew.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class AboutLoader : IAsyncStateMachine {
@@ -366,7 +380,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class StartPageTokenLoader : IAsyncStateMachine {
@@ -397,7 +413,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class PermissionLoader : IAsyncStateMachine {
@@ -430,7 +448,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FileListLoader : IAsyncStateMachine {
@@ -462,7 +482,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SharedDriveLoader : IAsyncStateMachine {
@@ -494,7 +516,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UploadStatusChecker : IAsyncStateMachine {
@@ -525,7 +549,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ChangesListLoader : IAsyncStateMachine {
@@ -556,7 +582,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FolderQueryLoader : IAsyncStateMachine {
@@ -588,7 +616,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ParentsLoader : IAsyncStateMachine {
@@ -620,7 +650,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListPermissionsStateMachine : IAsyncStateMachine {
@@ -652,7 +684,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SetupStateMachine : IAsyncStateMachine {
@@ -683,7 +717,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListRevisionsStateMachine : IAsyncStateMachine {
@@ -715,7 +751,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ListDrivesStateMachine : IAsyncStateMachine {
@@ -746,7 +784,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UpdateParentsStateMachine : IAsyncStateMachine {
@@ -779,7 +819,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class RemoveItemStateMachine : IAsyncStateMachine {
@@ -812,7 +854,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UpdatePermissionStateMachine : IAsyncStateMachine {
@@ -845,7 +889,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FetchResourceStateMachine : IAsyncStateMachine {
@@ -877,7 +923,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class SendRequestStateMachine : IAsyncStateMachine {
@@ -911,7 +959,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class FetchFlaggedResourceStateMachine : IAsyncStateMachine {
@@ -943,7 +993,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UpdatePermissionsStateMachine : IAsyncStateMachine {
@@ -975,7 +1027,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class GetResourceStateMachine : IAsyncStateMachine {
@@ -1007,7 +1061,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Lists a shared drive's files (files.list, corpora=drive).</summary>
@@ -1062,7 +1118,9 @@ namespace CloudStorage {
 				c.Z(c.Text("/json/nextPageToken"));
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Changes a permission's role.</summary>
@@ -1108,7 +1166,9 @@ namespace CloudStorage {
 				await c.ApplyPermission(DriveId, permission);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Uploads a new file.</summary>
@@ -1152,7 +1212,9 @@ namespace CloudStorage {
 				return c.Text("/json/id");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Creates, changes or deletes a permission of a file or shared drive.</summary>
@@ -1219,7 +1281,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Writes the metadata of an upload (name, MIME type, description, folder).</summary>
@@ -1275,7 +1339,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Receives a file's content.</summary>
@@ -1327,7 +1393,9 @@ namespace CloudStorage {
 				await c.StartUploadAsync(c.fileContent, true);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Exports a Google document (files.export).</summary>
@@ -1373,7 +1441,9 @@ namespace CloudStorage {
 				await c.SetFileSizeAsync("/drive/v3/files/" + Uri.EscapeDataString(fileId) + "/export", -1L);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Updates a resource from its record.</summary>
@@ -1417,7 +1487,9 @@ namespace CloudStorage {
 				await c.SaveResourceAsync("", c.W(targetName) > 0 ? targetName : options.GetTitle(), options, true);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads a file's metadata (files.get) into a record.</summary>
@@ -1461,7 +1533,9 @@ namespace CloudStorage {
 				await c.RetrieveItemAsync("/json", options);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Lists files (files.list).</summary>
@@ -1521,7 +1595,9 @@ namespace CloudStorage {
 				c.Z(c.Text("/json/nextPageToken"));
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Changes a file's parent folders (files.update).</summary>
@@ -1566,7 +1642,9 @@ namespace CloudStorage {
 				await c.SendCommandAsync("/drive/v3/files/" + Uri.EscapeDataString(fileId), 7, "{}");
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the changes of a changes.list answer.</summary>
@@ -1612,7 +1690,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads one change into a record.</summary>
@@ -1660,7 +1740,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Reads the permissions of a permissions.list answer.</summary>
@@ -1706,7 +1788,9 @@ namespace CloudStorage {
 				}
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		/// <summary>Ends a batch of requests.</summary>
@@ -1746,7 +1830,9 @@ namespace CloudStorage {
 				await Task.FromResult(0);
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class CapabilitiesLoader : IAsyncStateMachine {
@@ -1779,7 +1865,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class UploadSessionCreator : IAsyncStateMachine {
@@ -1813,7 +1901,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class MoveToTrashState : IAsyncStateMachine {
@@ -1846,7 +1936,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ChunkUploadStateMachine : IAsyncStateMachine {
@@ -1879,7 +1971,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private sealed class ErrorResponseStateMachine : IAsyncStateMachine {
@@ -1911,7 +2005,9 @@ namespace CloudStorage {
 				builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 
 		private Task ExecuteRequestAsync(string path, int method, string body, bool readBody) { return SendRequestAsync2(path, method, body, readBody); }
@@ -1964,7 +2060,9 @@ namespace CloudStorage {
 				Builder.SetResult();
 			}
 
-			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) { Builder.SetStateMachine(stateMachine); }
+			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
+				// A class machine is not boxed: the builder keeps this instance itself.
+			}
 		}
 	}
 }
