@@ -173,8 +173,8 @@ namespace CloudStorage
             cwe.Clear();
             cwe.Add(fileInfo);
             cwf.Clear();
-            FireFileList(fileInfo.F(), fileInfo.l(), fileInfo.v(), fileInfo.e(), fileInfo.a(), fileInfo.q(), fileInfo.o(), fileInfo.T(), fileInfo.D());
-            j("/json/fileInfo", fileInfo.F(), fileInfo.l(), cwf);
+            FireFileList(fileInfo.l(), fileInfo.F(), fileInfo.v(), fileInfo.e(), fileInfo.a(), fileInfo.q(), fileInfo.o(), fileInfo.D(), fileInfo.T());
+            j("/json/fileInfo", fileInfo.v(), fileInfo.l(), cwf);
         }
 
         // getDownloadAuthorization method of the B2Api class.

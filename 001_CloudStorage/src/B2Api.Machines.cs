@@ -1527,7 +1527,7 @@ namespace CloudStorage {
 
 			private async Task RunAsync() {
 				// Each file of a listing answer is read by FileInfoReader, kept and given to FileList; with ListWithMetadata its
-				// fileInfo fields go to MetadataList.
+				// fileInfo fields go to MetadataList (the events as GetFileInfo raises them).
 				B2Api c = Client;
 				string path = "/json/files";
 				if (!c.ResponseJson.cU(path)) return;
@@ -1537,8 +1537,8 @@ namespace CloudStorage {
 					UploadEvents file = new UploadEvents();
 					await c.FetchApiResult(item, file);
 					c.cwe.Add(file);
-					c.FireFileList(file.F(), file.l(), file.v(), file.e(), file.a(), file.q(), file.o(), file.T(), file.D());
-					if (c.cws && c.ResponseJson.cU(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.F(), file.l(), null);
+					c.FireFileList(file.l(), file.F(), file.v(), file.e(), file.a(), file.q(), file.o(), file.D(), file.T());
+					if (c.cws && c.ResponseJson.cU(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
 				}
 			}
 

@@ -139,7 +139,7 @@ namespace CloudStorage
 				{
 					UploadRequest resultFile = (UploadRequest)files[i];
 					ecu.Add(resultFile);
-					FireResourceList(resultFile.GetToken(), resultFile.W(), resultFile.GetNote(), resultFile.e(), resultFile.GetRetryCount(), resultFile.GetUrl(), resultFile.GetRegion(), resultFile.a(), resultFile.GetPosition(), resultFile.IsDone());
+					FireResourceList(resultFile.GetToken(), resultFile.W(), resultFile.GetHeader(), resultFile.GetMethod(), resultFile.GetRetryCount(), resultFile.GetExtra(), resultFile.GetUrl(), resultFile.a(), resultFile.GetPosition(), resultFile.IsDone());
 				}
 			}
 			finally
