@@ -39,7 +39,7 @@ namespace CloudStorage {
         private TextBuffer2 rootNamespaceId = new TextBuffer2();
         private TextBuffer2 lastResponse = new TextBuffer2();
         private TextBuffer2 destinationPath = new TextBuffer2();
-        private OAuthFlow oauthFlow;
+        private OAuthAuthorizer oauthFlow;
         private bool uploadStarted;
         private bool uploadFinished;
         private bool rawRequest;
@@ -50,7 +50,7 @@ namespace CloudStorage {
             if (owner is IDropboxListing) listener = (IDropboxListing)owner;
             // Has to be created before ResetProperties runs below, since the reset ends by calling
             // into oauthFlow.
-            oauthFlow = new OAuthFlow(null, context, this);
+            oauthFlow = new OAuthAuthorizer(null, context, this);
             oauthFlow.g("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
             this.ResetProperties();
         }
