@@ -17,6 +17,9 @@ namespace CloudStorage {
 			lock (obj) Monitor.PulseAll(obj);
 		}
 		public static void i(object obj) { Signal(obj); }
+		/// <summary>The synchronization context of the calling thread (null on a pool thread).</summary>
+		public static object i() { return SynchronizationContext.Current; }
+		public static object GetCurrent() { return i(); }
 		public static object D(Hashtable table, object key) { return table[key]; }
 		public static void j(Hashtable table, object key, object value) { table[key] = value; }
 		public static void Put(Hashtable table, string key, string value) { table[key] = value; }
@@ -24,6 +27,8 @@ namespace CloudStorage {
 		public static string GetAddress(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Address.ToString(); }
 		public static int GetPort(Socket socket) { return ((IPEndPoint)socket.LocalEndPoint).Port; }
 		public static string GetHostName() { return Dns.GetHostName(); }
+		/// <summary>A text reader over a stream in a charset.</summary>
+		public static System.IO.TextReader r(System.IO.Stream stream, string charset) { return new System.IO.StreamReader(stream, ByteEncoder.Get(charset)); }
 	}
 
 	/// <summary>The sync family's counterpart of CollectionUtil.</summary>
