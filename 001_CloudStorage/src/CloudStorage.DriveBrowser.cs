@@ -147,7 +147,7 @@ namespace CloudStorage
 		}
 		/// <summary>
 		/// Lists resources in two awaited steps. First a request whose URL ct writes into a fresh
-		/// buffer, then a parse of "/json" into DriveItemSink, and only after both does it raise
+		/// buffer, then a parse of "/json" into SessionInfo, and only after both does it raise
 		/// the result through u.
 		/// </summary>
 		private sealed class ListResourcesStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -156,7 +156,7 @@ namespace CloudStorage
 			public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;
 			public DriveBrowser owner;
 			private TextBuffer2 request;
-			private DriveItemSink options;
+			private SessionInfo options;
 			private System.Runtime.CompilerServices.TaskAwaiter awaiter;
 			void System.Runtime.CompilerServices.IAsyncStateMachine.MoveNext()
 			{
@@ -182,7 +182,7 @@ namespace CloudStorage
 						else
 						{
 							this.request = new TextBuffer2();
-							this.options = new DriveItemSink();
+							this.options = new SessionInfo();
 							this.owner.ct(this.request);
 							awaiter = this.owner.T(this.request.K(), 1, "").GetAwaiter();
 							if (!awaiter.IsCompleted)

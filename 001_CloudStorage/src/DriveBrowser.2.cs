@@ -156,7 +156,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       TextBuffer2 requestBuilder;
       int count;
       int index;
-      DriveItemSink item;
+      SessionInfo item;
 
       requestBuilder = new TextBuffer2();
       v("/json/value");
@@ -165,7 +165,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       // /json/value.
       for(index = 1;index<=count;index++)
       {
-        item = new DriveItemSink();
+        item = new SessionInfo();
         requestBuilder.I("/json/value/[%d]", ((object)index));
         await R(requestBuilder.K(), item);
         Gf(item);
@@ -174,7 +174,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       }
     }
 
-    private async Task ItemPropertiesReader(string itemId, DriveItemSink target)
+    private async Task ItemPropertiesReader(string itemId, SessionInfo target)
     {
       if(await t(itemId, "/quota/deleted"))
       { target.x(Z()); }

@@ -7,7 +7,7 @@ namespace CloudStorage
   /// Credential and hash details for an item. Only hashAlgorithm is range-checked; every other
   /// setter accepts any value.
   /// </summary>
-  internal class ItemSink : ICloneable
+  internal partial class ItemSink : ICloneable
   {
     private TextBuffer2 userName = new TextBuffer2();
     private TextBuffer2 password = new TextBuffer2();

@@ -6,7 +6,7 @@ namespace CloudStorage
   /// <summary>
   /// Per-request details: text fields are held in TextBuffer2 objects and numbers in plain fields.
   /// </summary>
-  internal class SessionInfo : ICloneable
+  internal partial class SessionInfo : ICloneable
   {
     private TextBuffer2 userAgent = new TextBuffer2();
     private TextBuffer2 accept = new TextBuffer2();
