@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 // still throw are filled by part AH.
 namespace CloudStorage {
 	/// <summary>Base of the JSON service clients (B2, Google Drive, OneDrive, Dropbox, ShareFile, Box, HDFS).</summary>
-	internal abstract class ClientBase : TransferBase {
+	internal abstract partial class ClientBase : TransferBase {
 		protected ClientBase(object owner, object config) : base(owner, config) {
 		}
 

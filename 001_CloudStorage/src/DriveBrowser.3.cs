@@ -319,7 +319,7 @@ namespace CloudStorage {
 				await Owner.dud.Lq();
 				// Overwrite sessions use the configured conflict behaviour; all other sessions
 				// always send "replace".
-				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.Z.K() : "replace", 2);
+				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.K() : "replace", 2);
 				if (isOverwrite)
 				{
 					await Owner.dud.J("name", Sink.pp(), 2);

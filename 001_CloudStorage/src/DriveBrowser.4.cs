@@ -46,7 +46,7 @@ namespace CloudStorage {
                         TextBuffer2 contentBuffer = new TextBuffer2();
                         X("content", Item.pp(), contentBuffer);
                         Ij();
-                        AddHeader("@microsoft.graph.conflictBehavior", Z.K());
+                        AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.K());
                         LX("application/octet-stream");
                         try {
                             BeginNestedProgress(0);
@@ -102,7 +102,7 @@ namespace CloudStorage {
             ((ClientBase)this).K();
             await dud.Lq();
 
-            await dud.J("@microsoft.graph.conflictBehavior", Z.K(), 2);
+            await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.K(), 2);
             await dud.J("name", Item.pp(), 2);
             await ((ClientBase)this).f("description", Item.I(), 2);
             pathBuffer.S(Item.pC());

@@ -1,0 +1,117 @@
+using System;
+using System.Threading.Tasks;
+
+// Shared service-client names (part AH's ClientBase, issue 17) that OneDrive's DriveBrowser calls and that part AH
+// has not written yet. Written by part OD (issue 21); delete each one that ClientBase/TransferBase comes to declare.
+namespace CloudStorage {
+	internal abstract partial class ClientBase {
+		private JsonBodyWriter bodyWriter;
+		private JsonBodyReader bodyReader;
+
+		/// <summary>The JSON request body, written by steps (over RequestJson).</summary>
+		protected internal JsonBodyWriter dud { get { return bodyWriter ?? (bodyWriter = new JsonBodyWriter(RequestJson)); } }
+		/// <summary>The JSON response reader (over ResponseJson).</summary>
+		protected internal JsonBodyReader due { get { return bodyReader ?? (bodyReader = new JsonBodyReader(ResponseJson)); } }
+		protected internal JsonBodyReader JsonDocument { get { return due; } }
+
+		/// <summary>True when the response JSON has a value at path; it is then selected.</summary>
+		public Task<bool> l(string path) {
+			bool found = ResponseJson.cU(path);
+			if (found) ResponseJson.cY(path);
+			return Task.FromResult(found);
+		}
+		/// <summary>l() of a path under a prefix (an element such as "/json/value/[2]").</summary>
+		public Task<bool> t(string prefix, string path) { return l(prefix + path); }
+		/// <summary>Reads the value at path into target; false (target untouched) when absent.</summary>
+		public async Task<bool> c(string path, TextBuffer2 target) {
+			if (!await l(path)) return false;
+			target.S(I());
+			return true;
+		}
+		/// <summary>The selected JSON value as a number.</summary>
+		public int g() { return (int)Z(); }
+		/// <summary>Drops the parsed response.</summary>
+		public void r() { ResponseJson.r(); }
+
+		/// <summary>Adds a query parameter of the next request.</summary>
+		public void jR(string name, string value) { AddHeader(name, value); }
+		public void jI(string name, int value) { AddHeaderInt(name, value); }
+		/// <summary>Sends a request (method code, body text) and reads its answer.</summary>
+		public Task T(string url, int method, string body) { return SendCommandAsync(url, method, body); }
+		public Task p(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
+		/// <summary>Where the response body goes (download stream or local file), with no progress.</summary>
+		public void U(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
+		/// <summary>Reads the response body into data (or the local file).</summary>
+		public Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
+		/// <summary>The response text.</summary>
+		public void ce(TextBuffer2 output) { ReadBodyText(output); }
+		/// <summary>Hands the response text to the body step (JSON into the reader).</summary>
+		public Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }
+		/// <summary>A required argument: error 202 (604 with invalidConfig) when empty.</summary>
+		public void jy(string value, string message) { CheckNotEmpty(value, message); }
+		public void W(string value, string message, bool invalidConfig) { ThrowIfEmpty(value, message, invalidConfig); }
+		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
+		public string IR() { return GetAuthorization(); }
+		public void ce(string value) { ((HttpRequestSender)this).GB(value); }
+		/// <summary>The request body: count bytes of data from offset.</summary>
+		public void x(byte[] data, int offset, int count) {
+			byte[] body = new byte[count];
+			Buffer.BlockCopy(data, offset, body, 0, count);
+			LF(body);
+		}
+	}
+
+	internal partial class HttpRequestSender {
+		/// <summary>The Content-Type of the request body (as LX sets it).</summary>
+		protected internal string eV() { return contentType2; }
+	}
+
+	/// <summary>Writes a JSON request body step by step: W(name) names the next object or array, Lq/LE open and
+	/// close an object, Lr/Ln an array; J writes a property, C and U an array item (text, raw JSON).</summary>
+	internal sealed class JsonBodyWriter {
+		private readonly JsonTextWriter writer;
+		private string pendingName;
+
+		public JsonBodyWriter(JsonTextWriter writer) { this.writer = writer; }
+
+		private string TakeName() {
+			string name = pendingName;
+			pendingName = null;
+			return name;
+		}
+		public Task W(string name) { pendingName = name; return Task.FromResult(0); }
+		public Task Lq() { writer.StartObject(TakeName()); return Task.FromResult(0); }
+		public Task LE() { writer.EndObject(); return Task.FromResult(0); }
+		public Task Lr() { writer.StartArray(TakeName()); return Task.FromResult(0); }
+		public Task Ln() { writer.EndArray(); return Task.FromResult(0); }
+		/// <summary>A property: type 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
+		public Task J(string name, string value, int type) {
+			if (type == 1) writer.Raw(name, value);
+			else if (type != 2 || !string.IsNullOrEmpty(value)) writer.String(name, value);
+			return Task.FromResult(0);
+		}
+		/// <summary>An array item (type as in J).</summary>
+		public Task C(string value, int type) { return J(null, value, type); }
+		/// <summary>An array item written as it is (JSON text).</summary>
+		public Task U(string json) { writer.Raw(null, json); return Task.FromResult(0); }
+		/// <summary>The body written so far.</summary>
+		public string r() { return writer.GetOutput(); }
+	}
+
+	/// <summary>Reads a JSON text given by p() (LP parses it) and its values by path: C selects, Y gives the value,
+	/// M the selected node.</summary>
+	internal sealed class JsonBodyReader {
+		private readonly XmlReader reader;
+		private string text = "";
+
+		public JsonBodyReader(XmlReader reader) { this.reader = reader; }
+
+		public void p(string value) { text = value ?? ""; }
+		public Task LP() { return reader.cM(text); }
+		public void C(string path) { reader.cY(path); }
+		public string Y() { return reader.GetXText(); }
+		public JsonNode M() { return reader.v; }
+		/// <summary>Reads JSON (true).</summary>
+		public void e(bool json) { reader.b(json); }
+	}
+}

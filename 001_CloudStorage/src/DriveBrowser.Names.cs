@@ -1,0 +1,211 @@
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+// DriveBrowser's (OneDrive over Microsoft Graph) second names: the short names under which its files reach its own
+// fields and steps, the launchers of its async steps, and the public download entry that FileDownloader calls.
+namespace CloudStorage {
+	internal partial class DriveBrowser {
+		// Paging state: continuation links of the delta, children, search and drive listings.
+		private TextBuffer2 enx = new TextBuffer2();
+		private TextBuffer2 eog = new TextBuffer2();
+		private new TextBuffer2 N = new TextBuffer2();
+		private TextBuffer2 eom = new TextBuffer2();
+		private new TextBuffer2 A = new TextBuffer2();
+		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine) and whether pages accumulate.</summary>
+		private int eoy = -1;
+		private bool iby;
+		/// <summary>List the items shared with the user (their remoteItem) rather than a folder's children.</summary>
+		private bool eoe;
+		// Upload session: its URL (ResumeURL) and the file-system times sent with the item.
+		private TextBuffer2 eol = new TextBuffer2();
+		private TextBuffer2 eoo = new TextBuffer2();
+		private TextBuffer2 eop = new TextBuffer2();
+		// Copy monitor: status URL (CopyStatusURL), percent done, status and the new resource's id.
+		private new TextBuffer2 j = new TextBuffer2();
+		private TextBuffer2 O = new TextBuffer2();
+		private new TextBuffer2 k = new TextBuffer2();
+		private TextBuffer2 eny = new TextBuffer2();
+
+		private TextBuffer2 eob { get { return baseUrlValue; } }
+		private TextBuffer2 eoc { get { return groupIdValue; } }
+		private TextBuffer2 eon { get { return siteIdValue; } }
+		private TextBuffer2 eor { get { return userIdValue; } }
+		private TextBuffer2 eoh { get { return itemNameValue; } }
+		private TextBuffer2 eoi { get { return remoteIdValue; } }
+		private new TextBuffer2 E { get { return remotePathValue; } }
+		private TextBuffer2 eoq { get { return expirationValue; } }
+		private TextBuffer2 enw { get { return accessTokenValue; } }
+		private ByteBuffer2 eok { get { return chunkBuffer; } }
+		private OAuthAuthorizer eou { get { return authClient; } }
+		private int eod { get { return listDrivesScope; } }
+		private int eof { get { return maxResultsValue; } }
+		/// <summary>Query values of a full URL given by the caller are decoded before they are written back.</summary>
+		private bool eov { get { return decodeQueryValues; } set { decodeQueryValues = value; } }
+		/// <summary>The request goes to a pre-authenticated URL: no Authorization header.</summary>
+		private bool eow { get { return resetRequested; } set { resetRequested = value; } }
+		/// <summary>The URL is complete: no base URL and API version in front of it.</summary>
+		private bool eox { get { return omitApiVersion; } set { omitApiVersion = value; } }
+		private new bool s { get { return skipQueryParams; } set { skipQueryParams = value; } }
+
+		private void U(string value) { enx.S(value); }
+		private new void g(string value) { eog.S(value); }
+		private void cf(string value) { N.S(value); }
+		private void cU(string value) { eom.S(value); }
+		private void b(string value) { A.S(value); }
+
+		private string jf() { return GetRemoteId(); }
+		private string jR() { return GetRemotePath(); }
+		private void II() { ValidateResourceSelected(); }
+		private void Ij() { SetConflictBehavior(); }
+		private void Ix() { ParseUploadResponse(); }
+		private void ct(TextBuffer2 url) { AppendDriveRoot(url); }
+		private void X(string action, string extraPath, TextBuffer2 url) { AppendItemPath(action, extraPath, url); }
+		private void H(string action, string itemId, string path, TextBuffer2 url) { AppendItemPathWithRoot(action, itemId, path, url); }
+		private void i(string path, TextBuffer2 url) { AppendQueryString(path, url); }
+		private void q(long first, long last, long total) { SetContentRange(first, last, total); }
+		private int x(string method, int defaultMethod) { return ParseHttpMethod(method, defaultMethod); }
+		private ItemSink c(string id, string name) { return FindResource(id, name); }
+		private int cI(string value) { return ParseRiskLevel(value); }
+		private int cO(string value) { return ParseAccountType(value); }
+		private void dO() { ClearEntries(); }
+		private void Gf(SessionInfo drive) { AddEntry(drive); }
+		private void ds() { ClearResources(); }
+		private void Gm(ItemSink item) { AddResource(item); }
+		private void u(string id, string name, string description, int driveType, string ownerId, string ownerName) { RaiseDriveList(id, name, description, driveType, ownerId, ownerName); }
+
+		private Task a(int listing, string searchText) { return PagedDeltaSyncMachine(listing, searchText); }
+		/// <summary>The changes since the delta token ("latest" after SelectLatest).</summary>
+		private Task ju() { return PagedDeltaSyncMachine(0, ""); }
+		private Task jS() { return ItemListLoader(); }
+		private Task jz() { return RemoteItemListLoader(); }
+		private Task R(string prefix, SessionInfo target) { return ItemPropertiesReader(prefix, target); }
+		private Task cV(ItemSink item) { return MetadataUpdater(item); }
+		private Task D(ItemSink item, bool isNewUpload) { return ContentReader(item, isNewUpload); }
+		private Task U(long length, string tempFile) { return ChunkRangeUploader(length, tempFile); }
+
+		// TransferBase's and ClientBase's steps, as DriveBrowser does them.
+		protected internal override Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) { return ContentWriter(url, method, data, length, retry); }
+		protected internal override Task HandleRemoteErrorAsync(TextBuffer2 response) { return ThrowServerErrorAsync(response); }
+		protected internal override Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) { return FragmentUploader(fragment, totalLength); }
+
+		/// <summary>Reads the item at prefix of the response ("/json" or a list element) into item.</summary>
+		private Task q(string prefix, ItemSink item) {
+			FetchStateMachine machine = new FetchStateMachine();
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.Owner = this;
+			machine.ItemId = prefix;
+			machine.Sink = item;
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		/// <summary>Creates the upload session of an item (its URL into eol); isOverwrite: a new item by name.</summary>
+		private Task l(ItemSink item, bool isOverwrite) {
+			UploadSessionCreator machine = new UploadSessionCreator();
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.Owner = this;
+			machine.Sink = item;
+			machine.isOverwrite = isOverwrite;
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		/// <summary>Turns the folder id "root" into the drive root's real id.</summary>
+		private Task cR(TextBuffer2 folderId) {
+			RootIdReader machine = new RootIdReader();
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.Owner = this;
+			machine.Buffer = folderId;
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		/// <summary>Reads an item's metadata (GET of the item by id, else by path, else by name under the root) into item.</summary>
+		private async Task X(string id, string path, string name, ItemSink item) {
+			TextBuffer2 url = new TextBuffer2();
+			BuildItemPath("", id, path, name, "", url);
+			await T(url.K(), 1, "");
+			await q("/json", item);
+		}
+
+		/// <summary>Downloads the selected item's content (GET .../content, which redirects to the file), size bytes,
+		/// from StartByte on, to the download stream or local file.</summary>
+		private async Task cQ(long size) {
+			TextBuffer2 url = new TextBuffer2();
+			TextBuffer2 headers = new TextBuffer2();
+			TextBuffer2 saved = new TextBuffer2();
+			X("content", "", url);
+			ResumeIfNeeded(true);
+			saved.S(tC());
+			try {
+				if (StartByte > 0) {
+					headers.S(saved.K());
+					if (headers.W() > 0 && !headers.ee("\r\n")) headers.v("\r\n");
+					headers.v("Range: bytes=");
+					headers.J(StartByte);
+					headers.v("-\r\n");
+					ih(headers.K());
+				}
+				BeginTransferAt(true, size);
+				await SendRequestAsync2(url.K(), 1, "", false);
+			} finally {
+				ih(saved.K());
+				FinishTransfer();
+			}
+			await StartUploadAsync(chunkBuffer, true);
+		}
+
+		/// <summary>Moves the selected item under parentId (PATCH parentReference), or copies it there (POST .../copy;
+		/// the copy runs on the service and its status URL is kept for MonitorCopyStatus), renamed when newName is set.</summary>
+		private async Task f(string parentId, string newName, bool copy) {
+			TextBuffer2 url = new TextBuffer2();
+			TextBuffer2 id = new TextBuffer2();
+			id.S(parentId);
+			await cR(id);
+			X(copy ? "copy" : "", "", url);
+			Ij();
+			((ClientBase)this).K();
+			await dud.Lq();
+			await dud.W("parentReference");
+			await dud.Lq();
+			await dud.J("id", id.K(), 2);
+			await dud.LE();
+			await dud.J("name", newName, 2);
+			if (!copy) await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.K(), 2);
+			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.K());
+			await dud.LE();
+			await T(url.K(), copy ? 2 : 7, dud.r());
+			if (copy) j.S(GetHeaderValue("Location"));
+		}
+
+		/// <summary>Downloads the file at path (FileDownloader's entry): resolves the item, then streams its content.</summary>
+		public Task DownloadFileAsync(string path) {
+			SetRemoteId("");
+			SetRemotePath(path);
+			DownloadItemStateMachine machine = new DownloadItemStateMachine();
+			machine.Builder = AsyncTaskMethodBuilder.Create();
+			machine.owner = this;
+			machine.State = -1;
+			machine.Builder.Start(ref machine);
+			return machine.Builder.Task;
+		}
+
+		private sealed partial class FetchStateMachine {
+			public int State;
+			public AsyncTaskMethodBuilder Builder;
+			public DriveBrowser Owner;
+			public string ItemId;
+			public ItemSink Sink;
+			private TextBuffer2 pathBuilder;
+			private TaskAwaiter<bool> pendingAwaiter;
+			private int loopIndex;
+			private ItemSink sharedItem;
+			private ItemSink fileSink;
+			private bool hasChildCount, hasCreatedTime, hasFolder, hasCrc32, hasCreated, hasSearch, hasChildren, hasDeleted, hasETag, hasId;
+			private bool hasMimeType, hasLastModified, hasDescription, hasId2, hasParentPath, hasParent, hasDrive, hasSize, hasRemote, hasCreated2;
+		}
+	}
+}
