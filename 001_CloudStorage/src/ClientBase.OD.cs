@@ -28,6 +28,8 @@ namespace CloudStorage {
 			target.S(I());
 			return true;
 		}
+		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>
+		public int l(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
 		/// <summary>The selected JSON value as a number.</summary>
 		public int g() { return (int)Z(); }
 		/// <summary>Drops the parsed response.</summary>
@@ -96,6 +98,9 @@ namespace CloudStorage {
 		public Task U(string json) { writer.Raw(null, json); return Task.FromResult(0); }
 		/// <summary>The body written so far.</summary>
 		public string r() { return writer.GetOutput(); }
+		public Task WriteStartObjectAsync() { return Lq(); }
+		public Task WriteEndObjectAsync() { return LE(); }
+		public string ToJson() { return r(); }
 	}
 
 	/// <summary>Reads a JSON text given by p() (LP parses it) and its values by path: C selects, Y gives the value,

@@ -115,8 +115,11 @@ namespace CloudStorage {
 		void FireResourceList(string id, string name, string path, string parentId, int type, string createdTime, string modifiedTime, long size, string eTag, bool deleted);
 	}
 
-	/// <summary>Dropbox list events (no member is called through the interface itself).</summary>
+	/// <summary>Dropbox list events (DropboxFolderLister hands them to its owner).</summary>
 	internal interface IDropboxListing {
+		void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt);
+		void FireResourceList(string id, string name, string path, int resourceType, string modifiedTime, long size, int flags, string revision, string hash, bool deleted);
+		void FireSharedLinkList(string id, string name, string path, string url, int visibility, int access, string expires);
 	}
 
 	/// <summary>ShareFile list events.</summary>

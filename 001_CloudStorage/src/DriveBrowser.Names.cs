@@ -11,9 +11,9 @@ namespace CloudStorage {
 		private new TextBuffer2 N = new TextBuffer2();
 		private TextBuffer2 eom = new TextBuffer2();
 		private new TextBuffer2 A = new TextBuffer2();
-		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine) and whether pages accumulate.</summary>
+		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine); pages accumulate with AccumulatePages.</summary>
 		private int eoy = -1;
-		private bool iby;
+		private bool iby { get { return AccumulatePages; } }
 		/// <summary>List the items shared with the user (their remoteItem) rather than a folder's children.</summary>
 		private bool eoe;
 		// Upload session: its URL (ResumeURL) and the file-system times sent with the item.

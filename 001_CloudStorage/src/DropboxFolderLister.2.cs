@@ -49,7 +49,7 @@ namespace CloudStorage
 			jR("arg", dud.r());
 			if (isFolder)
 			{
-				await R("https://content.dropboxapi.com/2/files/download_zip", false);
+				await UploadRangeAsync("https://content.dropboxapi.com/2/files/download_zip", false);
 				return;
 			}
 			// Only a non-folder item that needs export gets its extension handled here; the local
@@ -78,13 +78,13 @@ namespace CloudStorage
 				case 0:
 					// Export results are requested with the second argument false, while plain
 					// downloads pass true.
-					await R(exportRequired ? "https://content.dropboxapi.com/2/files/export" : "https://content.dropboxapi.com/2/files/download", !exportRequired);
+					await UploadRangeAsync(exportRequired ? "https://content.dropboxapi.com/2/files/export" : "https://content.dropboxapi.com/2/files/download", !exportRequired);
 					break;
 				case 1:
-					await R("https://content.dropboxapi.com/2/files/get_thumbnail", false);
+					await UploadRangeAsync("https://content.dropboxapi.com/2/files/get_thumbnail", false);
 					break;
 				case 2:
-					await R("https://content.dropboxapi.com/2/files/get_preview", false);
+					await UploadRangeAsync("https://content.dropboxapi.com/2/files/get_preview", false);
 					break;
 			}
 		}

@@ -79,7 +79,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
   private async System.Threading.Tasks.Task LoadSharedLinksAsync() {
     TextBuffer2 linkPath = new TextBuffer2();
-    v("/json/links");
+    SelectPath("/json/links");
     int count = C();
     // Link indexes start at 1 in the JSON path syntax, so the loop runs from 1 to count.
     for (int i = 1; i <= count; i++) {

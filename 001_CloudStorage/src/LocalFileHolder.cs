@@ -15,5 +15,8 @@ namespace CloudStorage {
 		public void Vk() { path = ""; }
 		/// <summary>Takes the path of another holder.</summary>
 		public void C(LocalFileHolder other) { path = other == null ? "" : other.path; }
+		public string Vy() { return path; }
+		/// <summary>Appends text to the path (an extension, for Dropbox's exports).</summary>
+		public void q(string text) { path += text ?? ""; }
 	}
 }

@@ -5,7 +5,7 @@ namespace CloudStorage
 	/// <summary>
 	/// Mutable record of a planned upload with text parts, position index, size and attempt count.
 	/// </summary>
-	internal sealed class UploadPlan
+	internal sealed partial class UploadPlan
 		: System.ICloneable
 	{
 		private TextBuffer2 title = new TextBuffer2();

@@ -5,7 +5,7 @@ namespace CloudStorage
 	/// <summary>
 	/// Mutable record of one upload: text fields, byte position, totals and retry count.
 	/// </summary>
-	internal sealed class UploadState
+	internal sealed partial class UploadState
 		: System.ICloneable
 	{
 		private TextBuffer2 path = new TextBuffer2();

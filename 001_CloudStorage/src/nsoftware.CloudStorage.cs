@@ -309,199 +309,105 @@ namespace CloudStorage {
             // machine on the calling thread up to its first pending await. A field assigned after
             // Start would not be seen by the part Start runs, so every wrapper below keeps this
             // order.
-            DropboxFolderLister.AuthorizeStateMachine machine = new DropboxFolderLister.AuthorizeStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.AuthorizeStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.ReloadAccountStateMachine machine = new DropboxFolderLister.ReloadAccountStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.ReloadAccountStateMachine>(ref machine);
+            return machine.builder.Task;
         }
         protected internal override System.Threading.Tasks.Task<string> ExecuteRequestAsync(CommandRequest request) {
-            DropboxFolderLister.ExecuteRequestStateMachine machine = new DropboxFolderLister.ExecuteRequestStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            machine.Owner = this;
-            machine.Request = request;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.ExecuteRequestStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.SendRequestBodyAsyncState machine = new DropboxFolderLister.SendRequestBodyAsyncState();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.owner = this;
+            machine.request = request;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.SendRequestBodyAsyncState>(ref machine);
+            return machine.builder.Task;
         }
         public System.Threading.Tasks.Task MoveAsync(string fromPath, string toPath) {
-            DropboxFolderLister.MoveStateMachine machine = new DropboxFolderLister.MoveStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.FromPath = fromPath;
-            machine.ToPath = toPath;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.MoveStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return CopyResourceRunner(fromPath, toPath);
         }
         public System.Threading.Tasks.Task RevokeTokenAsync() {
-            DropboxFolderLister.RevokeTokenStateMachine machine = new DropboxFolderLister.RevokeTokenStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.RevokeTokenStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.InitialSyncStateMachine machine = new DropboxFolderLister.InitialSyncStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
+            machine.owner = this;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.InitialSyncStateMachine>(ref machine);
+            return machine.builder.Task;
         }
         public System.Threading.Tasks.Task<string> GetAuthUrlAsync(string scope, string redirectUri) {
-            DropboxFolderLister.GetAuthUrlStateMachine machine = new DropboxFolderLister.GetAuthUrlStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            machine.Owner = this;
-            machine.Scope = scope;
-            machine.RedirectUri = redirectUri;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.GetAuthUrlStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.CopyResourceStateMachine machine = new DropboxFolderLister.CopyResourceStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.owner = this;
+            machine.fromPath = scope;
+            machine.toPath = redirectUri;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.CopyResourceStateMachine>(ref machine);
+            return machine.builder.Task;
         }
         public System.Threading.Tasks.Task<string> GetMetadataAsync(string path) {
-            DropboxFolderLister.GetMetadataStateMachine machine = new DropboxFolderLister.GetMetadataStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            machine.Owner = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.GetMetadataStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.CreateFolderStateMachine machine = new DropboxFolderLister.CreateFolderStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.owner = this;
+            machine.folderPath = path;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.CreateFolderStateMachine>(ref machine);
+            return machine.builder.Task;
         }
         public System.Threading.Tasks.Task<string> GetThumbnailAsync(string path) {
-            DropboxFolderLister.GetThumbnailStateMachine machine = new DropboxFolderLister.GetThumbnailStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            machine.Owner = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.GetThumbnailStateMachine>(ref machine);
-            return machine.Builder.Task;
+            DropboxFolderLister.CreateSharedLinkStateMachine machine = new DropboxFolderLister.CreateSharedLinkStateMachine();
+            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
+            machine.owner = this;
+            machine.resourcePath = path;
+            machine.state = -1;
+            machine.builder.Start<DropboxFolderLister.CreateSharedLinkStateMachine>(ref machine);
+            return machine.builder.Task;
         }
         public System.Threading.Tasks.Task DeleteAsync(string path) {
             return DeleteResourceAsync(path);
         }
         public System.Threading.Tasks.Task CreateFolderAsync(string path) {
-            DropboxFolderLister.DownloadResourceStateMachine machine = new DropboxFolderLister.DownloadResourceStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.DownloadResourceStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return DownloadResourceAsync(path);
         }
         public System.Threading.Tasks.Task GetAccountInfoAsync() {
-            DropboxFolderLister.LoadAccountStateMachine machine = new DropboxFolderLister.LoadAccountStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.LoadAccountStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return LoadAccountAsync();
         }
         public System.Threading.Tasks.Task CopyAsync(string path) {
-            DropboxFolderLister.GetLatestCursorStateMachine machine = new DropboxFolderLister.GetLatestCursorStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.GetLatestCursorStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return GetLatestCursorAsync(path);
         }
         public System.Threading.Tasks.Task RestoreAsync(string path) {
-            DropboxFolderLister.ListResourceStateMachine machine = new DropboxFolderLister.ListResourceStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.ListResourceStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return ListResourceAsync(path);
         }
         public System.Threading.Tasks.Task SearchAsync(string path) {
-            DropboxFolderLister.FolderRequestStateMachine machine = new DropboxFolderLister.FolderRequestStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.FolderRequestStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return FolderRequestAsync(path);
         }
         public System.Threading.Tasks.Task ListFolderAsync(string path) {
-            DropboxFolderLister.FolderOperationStateMachine machine = new DropboxFolderLister.FolderOperationStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.FolderOperationStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return FolderOperationAsync(path);
         }
         public System.Threading.Tasks.Task GetSharedLinkAsync(string path) {
-            DropboxFolderLister.FileOperationStateMachine machine = new DropboxFolderLister.FileOperationStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.FileOperationStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return FileOperationAsync(path);
         }
         public System.Threading.Tasks.Task UnshareAsync(string path) {
-            DropboxFolderLister.PendingResourceStateMachine machine = new DropboxFolderLister.PendingResourceStateMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Client = this;
-            machine.Path = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.PendingResourceStateMachine>(ref machine);
-            return machine.Builder.Task;
+            return PendingResourceStateMachine(path);
         }
         public System.Threading.Tasks.Task<string> DownloadFileAsync(string revision, string path) {
-            DropboxFolderLister.RevisionLookupRunner runner = new DropboxFolderLister.RevisionLookupRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            runner.Owner = this;
-            runner.Revision = revision;
-            runner.Path = path;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.RevisionLookupRunner>(ref runner);
-            return runner.Builder.Task;
+            return RevisionLookupRunner(revision, path);
         }
         public System.Threading.Tasks.Task GetRevisionsAsync(string url) {
-            DropboxFolderLister.RevokeSharedLinkRunner runner = new DropboxFolderLister.RevokeSharedLinkRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            runner.Owner = this;
-            runner.Url = url;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.RevokeSharedLinkRunner>(ref runner);
-            return runner.Builder.Task;
+            return RevokeSharedLinkRunner(url);
         }
         public System.Threading.Tasks.Task CreateSharedLinkAsync(string folderPath, string token) {
-            DropboxFolderLister.CreateFolderRunner runner = new DropboxFolderLister.CreateFolderRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            runner.Owner = this;
-            runner.FolderPath = folderPath;
-            runner.Token = token;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.CreateFolderRunner>(ref runner);
-            return runner.Builder.Task;
+            return CreateFolderRunner(folderPath, token);
         }
         public System.Threading.Tasks.Task SaveFileAsync(string method, string requestPath, string token) {
-            DropboxFolderLister.SendRequestRunner runner = new DropboxFolderLister.SendRequestRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            runner.Owner = this;
-            runner.Method = method;
-            runner.RequestPath = requestPath;
-            runner.AccessToken = token;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.SendRequestRunner>(ref runner);
-            return runner.Builder.Task;
+            return SendRequestRunner(method, requestPath, token);
         }
         public System.Threading.Tasks.Task<string> GetFileLinkAsync(string fileName) {
-            DropboxFolderLister.UploadFileRunner runner = new DropboxFolderLister.UploadFileRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
-            runner.Owner = this;
-            runner.FileName = fileName;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.UploadFileRunner>(ref runner);
-            return runner.Builder.Task;
+            return UploadFileRunner(fileName);
         }
         public System.Threading.Tasks.Task<bool> CheckQuotaAsync(int timeoutSeconds) {
-            DropboxFolderLister.LongPollRunner runner = new DropboxFolderLister.LongPollRunner();
-            runner.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<bool>.Create();
-            runner.Owner = this;
-            runner.TimeoutSeconds = timeoutSeconds;
-            runner.State = -1;
-            runner.Builder.Start<DropboxFolderLister.LongPollRunner>(ref runner);
-            return runner.Builder.Task;
+            return LongPollRunner(timeoutSeconds);
         }
         /// <summary>
         /// Turns a path argument into output or throws ApiException 604. A value ending in '/' is
@@ -552,14 +458,7 @@ namespace CloudStorage {
             }
         }
         private System.Threading.Tasks.Task CacheEntryAsync(string name, UploadPlan entry) {
-            DropboxFolderLister.CacheEntryMachine machine = new DropboxFolderLister.CacheEntryMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.client = this;
-            machine.name = name;
-            machine.entry = entry;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.CacheEntryMachine>(ref machine);
-            return machine.builder.Task;
+            return LoadCachedEntryAsync(name, entry);
         }
         private string BuildQueryUrl(string url, string name, string value) {
             // The url is returned untouched, and no UrlBuilder is made, when url, name or value is
@@ -614,14 +513,7 @@ namespace CloudStorage {
             if (value == 1) output.S("deleted"); else output.S("active");
         }
         protected internal System.Threading.Tasks.Task ProcessEntryAsync(string path, UploadPlan options) {
-            DropboxFolderLister.GetMetadataMachine machine = new DropboxFolderLister.GetMetadataMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.client = this;
-            machine.path = path;
-            machine.options = options;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.GetMetadataMachine>(ref machine);
-            return machine.builder.Task;
+            return GetMetadataAsync(path, options);
         }
         private void FormatThumbnailFormat(int value, TextBuffer2 output) {
             // 1 gives "png"; 0, the default, and any other value give "jpeg".
@@ -697,63 +589,22 @@ namespace CloudStorage {
             return this.W(value) > 4 && l("rev:", value, 4) == 0;
         }
         private System.Threading.Tasks.Task ListFolderInternalAsync(int mode, string path, string query) {
-            DropboxFolderLister.ListFolderMachine machine = new DropboxFolderLister.ListFolderMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Mode = mode;
-            machine.Path = path;
-            machine.Query = query;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.ListFolderMachine>(ref machine);
-            return machine.Builder.Task;
+            return ListFolder(mode, path, query);
         }
         private System.Threading.Tasks.Task LoadSpaceAllocationAsync(UploadState sink) {
-            DropboxFolderLister.AllocationStateMachine machine = new DropboxFolderLister.AllocationStateMachine();
-            machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.reader = this;
-            machine.sink = sink;
-            machine.state = -1;
-            machine.builder.Start<DropboxFolderLister.AllocationStateMachine>(ref machine);
-            return machine.builder.Task;
+            return LoadSpaceUsageAsync(sink);
         }
         private System.Threading.Tasks.Task CheckPathAsync(TextBuffer2 source) {
-            DropboxFolderLister.PathCheckMachine machine = new DropboxFolderLister.PathCheckMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Source = source;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.PathCheckMachine>(ref machine);
-            return machine.Builder.Task;
+            return NormalizeParentPathAsync(source);
         }
         private System.Threading.Tasks.Task UploadInternalAsync(string sourcePath, string targetPath) {
-            DropboxFolderLister.UploadMachine machine = new DropboxFolderLister.UploadMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.SourcePath = sourcePath;
-            machine.TargetPath = targetPath;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.UploadMachine>(ref machine);
-            return machine.Builder.Task;
+            return UploadFileAsync(sourcePath, targetPath);
         }
         private System.Threading.Tasks.Task StartSessionUploadAsync(long offset, string path) {
-            DropboxFolderLister.SessionUploadMachine machine = new DropboxFolderLister.SessionUploadMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Offset = offset;
-            machine.FilePath = path;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.SessionUploadMachine>(ref machine);
-            return machine.Builder.Task;
+            return SessionUploadAsync(offset, path);
         }
         protected internal override System.Threading.Tasks.Task WriteChunkAsync(ByteBuffer2 chunk, long offset) {
-            DropboxFolderLister.ChunkUploadMachine machine = new DropboxFolderLister.ChunkUploadMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Chunk = chunk;
-            machine.Offset = offset;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.ChunkUploadMachine>(ref machine);
-            return machine.Builder.Task;
+            return UploadChunkAsync(chunk, offset);
         }
         private void BuildRequestUrl(string url, TextBuffer2 output) {
             output.S(url);
@@ -812,14 +663,8 @@ namespace CloudStorage {
             rawRequest = false;
             base.ResetTransferState();
         }
-        protected internal override System.Threading.Tasks.Task ParseResponseAsync(TextBuffer2 error) {
-            DropboxFolderLister.ErrorReportMachine machine = new DropboxFolderLister.ErrorReportMachine();
-            machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
-            machine.Owner = this;
-            machine.Error = error;
-            machine.State = -1;
-            machine.Builder.Start<DropboxFolderLister.ErrorReportMachine>(ref machine);
-            return machine.Builder.Task;
+        protected internal override System.Threading.Tasks.Task HandleRemoteErrorAsync(TextBuffer2 error) {
+            return ReportErrorAsync(error);
         }
     }
 }

@@ -1,0 +1,190 @@
+using System;
+using System.Globalization;
+using System.Threading.Tasks;
+
+// DropboxFolderLister's (Dropbox API v2) second names: the short and the readable names under which its files
+// reach its own settings, cursors and steps, and the download entry that FileDownloader calls.
+namespace CloudStorage {
+	internal partial class DropboxFolderLister {
+		// Settings (CommandRequest names in SendRequestBodyAsyncState).
+		private bool isFirstPage;        // AllowCopySharedFolders
+		private bool hasMore;            // AllowFolderDownloads
+		private bool isCancelled;        // AllowOwnershipTransfers
+		private TextBuffer2 accountId = new TextBuffer2();      // ClientModifiedTime
+		private TextBuffer2 sharedLinkUrl = new TextBuffer2();  // CreateLinkExpiration
+		private TextBuffer2 lastCursor = new TextBuffer2();     // CreateLinkPassword
+		private TextBuffer2 dateFormat = new TextBuffer2();     // DateFormat
+		private bool isSecure;           // IncludeDeleted
+		private bool useDefaultHeaders;  // IncludeMounted
+		private bool isPreviewOnly;      // MuteFileUploads
+		private bool isHighQuality;      // PermanentlyDelete
+		private bool isVerbose;          // RecurseSubfolders
+		private bool filenameOnly;
+		private TextBuffer2 fileCategories = new TextBuffer2();
+		private TextBuffer2 fileExtensions = new TextBuffer2();
+		// Paging cursors: list_folder page, list_folder/continue, latest (longpoll), search, shared links.
+		private TextBuffer2 pageCursor = new TextBuffer2();
+		private TextBuffer2 continueCursor = new TextBuffer2();
+		private TextBuffer2 latestCursor = new TextBuffer2();
+		private TextBuffer2 searchCursor = new TextBuffer2();
+		private TextBuffer2 sharedLinksCursor = new TextBuffer2();
+		private int lastListMode = -1;
+		/// <summary>The upload session id (upload_session/start).</summary>
+		private new TextBuffer2 h = new TextBuffer2();
+		private new ObjectList2 j = new ObjectList2();
+		private ObjectList2 sharedLinks = new ObjectList2();
+		private TextBuffer2 headers = new TextBuffer2();
+
+		private TextBuffer2 fileName { get { return dateFormat; } }
+		private new TextBuffer2 d { get { return dateFormat; } }
+		private UploadState requestContext { get { return requestOptions; } }
+		private UploadState dvo { get { return requestOptions; } }
+		private bool dvr { get { return isFirstPage; } }
+		private bool dvs { get { return hasMore; } }
+		private bool dvt { get { return isCancelled; } }
+		private TextBuffer2 dwr { get { return accountId; } }
+		private new bool N { get { return isSecure; } }
+		private new bool A { get { return useDefaultHeaders; } }
+		private bool dwd { get { return isPreviewOnly; } }
+		private bool dwf { get { return isHighQuality; } }
+		private bool dwg { get { return isVerbose; } }
+		private bool dwh { get { return includeDeleted; } }
+		private bool autoRename { get { return includeDeleted; } }
+		private TextBuffer2 dwa { get { return revisionId; } }
+		private TextBuffer2 updateRevision { get { return revisionId; } }
+		private int O { get { return maxResults; } }
+		private new int k { get { return maxRevisionResults; } }
+		private int dwc { get { return maxSearchResults; } }
+		private int dwb { get { return listRevisionsMode; } }
+		private int dwm { get { return searchMode; } }
+		private int dvz { get { return downloadType; } }
+		private new int y { get { return thumbnailFormat; } }
+		private int dwp { get { return thumbnailMode; } }
+		private int dwq { get { return thumbnailSize; } }
+		private new bool Q { get { return filenameOnly; } }
+		private TextBuffer2 dwk { get { return fileCategories; } }
+		private TextBuffer2 dwl { get { return fileExtensions; } }
+		private TextBuffer2 dvv { get { return pageCursor; } }
+		private TextBuffer2 dwj { get { return continueCursor; } }
+		private TextBuffer2 dwe { get { return latestCursor; } }
+		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
+		private TextBuffer2 dwn { get { return searchCursor; } }
+		private int dwx { get { return lastListMode; } set { lastListMode = value; } }
+		private bool iby { get { return AccumulatePages; } }
+		private bool icq { get { return busy; } set { busy = value; } }
+		private ByteBuffer2 dwi { get { return content; } }
+		private ByteBuffer2 responseTarget { get { return content; } }
+		private OAuthAuthorizer dwt { get { return oauthFlow; } }
+		private TextBuffer2 dvu { get { return accessToken; } }
+		/// <summary>The request goes without the Authorization header (longpoll).</summary>
+		private bool dwu { get { return uploadStarted; } set { uploadStarted = value; } }
+		private bool skipAuthorization { get { return uploadStarted; } set { uploadStarted = value; } }
+		/// <summary>The request goes without a Content-Type (no body).</summary>
+		private bool dwv { get { return uploadFinished; } set { uploadFinished = value; } }
+		private bool omitRequestBody { get { return uploadFinished; } set { uploadFinished = value; } }
+		private ObjectList2 icp { get { return AdditionalHeaders; } }
+		private ObjectList2 dvq { get { return sharedLinks; } }
+		private ObjectList2 Resources { get { return j; } }
+		private LocalFileHolder icf { get { return LocalFileStore; } }
+		private IAuthMethod icm { get { return DownloadStream; } }
+		private IDropboxListing eventSink { get { return listener; } }
+		private JsonBodyWriter jsonWriter { get { return dud; } }
+
+		public bool IsIncludeDeleted() { return includeDeleted; }
+		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
+		private bool IncludeDeleted() { return isSecure; }
+		private void SetSharedLinksMarker(string value) { sharedLinksCursor.S(value); }
+		private new void v(string value) { pageCursor.S(value); }
+		private void n(string value) { latestCursor.S(value); }
+		private new void p(string value) { continueCursor.S(value); }
+		private void ee(string value) { searchCursor.S(value); }
+		/// <summary>The selected JSON value is true.</summary>
+		private bool v() { return S(); }
+		private bool ReadBool() { return S(); }
+		private string ReadText() { return I(); }
+		private string GetText() { return I(); }
+		private long GetLong() { return Z(); }
+		private int ChildCount() { return C(); }
+		private int Compare(string a, string b) { return ((CharsetHolder)this).C(a, b); }
+		private int LengthOf(string value) { return W(value); }
+		private Task<bool> HasPathAsync(string path) { return l(path); }
+		private Task<bool> SelectPathAsync(string path) { return l(path); }
+		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task WriteIntAsync(string name, int value) { return f(name, value); }
+		private int eC(string value) { return ParseVisibility(value); }
+		private bool Qv(string value) { return IsId(value); }
+		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
+		private new bool eZ(string value) { return W(value) > 0 && IsValidPath(value); }
+		private UploadPlan er(string key) { return FindPreviewEntry(key); }
+		private void Gh(LocalFileHolder value) { OnLocalFileSet(value); }
+		private void ResetFields() { ResetProperties(); }
+		private void W(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
+		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
+		private void o(int value, TextBuffer2 output) { FormatThumbnailFormat(value, output); }
+		private void F(int value, TextBuffer2 output) { FormatThumbnailMode(value, output); }
+		private void T(int value, TextBuffer2 output) { FormatThumbnailSize(value, output); }
+		private void D(int value, TextBuffer2 output) { FormatRevisionsMode(value, output); }
+		private void U(int value, TextBuffer2 output) { FormatEntryState(value, output); }
+		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
+		private void a(string value, string delimiter, StringList2 values) { ParseValues(value, delimiter, values); }
+		private void pp(string url, TextBuffer2 output) { BuildRequestUrl(url, output); }
+		private string po() { return IR(); }
+		private void Ql(string value) { ce(value); }
+
+		private Task q(string path, UploadPlan entry) { return CacheEntryAsync(path, entry); }
+		private Task i(string path, UploadPlan entry) { return ProcessEntryAsync(path, entry); }
+		private Task e(string path, UploadPlan entry) { return LoadMetadataAsync(path, entry); }
+		private Task U(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
+		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
+		private Task pY() { return LoadEntriesAsync(); }
+		private Task QQ(UploadState sink) { return LoadAccountInfoAsync(sink); }
+		private Task Qd(UploadState sink) { return LoadSpaceAllocationAsync(sink); }
+		private Task ParseSharedLinksAsync() { return LoadSharedLinksAsync(); }
+		private Task BuildRequestAsync(TextBuffer2 path) { return CheckPathAsync(path); }
+		private Task SendRequestAsync(string fromPath, string toPath, bool copy) { return MoveOrCopyAsync(fromPath, toPath, copy); }
+		private Task UploadAsync(string path, string mode) { return UploadInternalAsync(path, mode); }
+		private Task c(string path, string mode, long size, TextBuffer2 arg) { return CommitUploadSessionAsync(path, mode, size, arg); }
+		private Task pm(long size, string tempFile) { return StartSessionUploadAsync(size, tempFile); }
+
+		/// <summary>A JSON array of strings (type 2: left out when empty).</summary>
+		private async Task X(string name, StringList2 values, int type) {
+			if (type == 2 && values.U() == 0) return;
+			await dud.W(name);
+			await dud.Lr();
+			for (int index = 0; index < values.U(); index++) await dud.C(values.U(index), 0);
+			await dud.Ln();
+		}
+
+		/// <summary>Converts a time text from one format to another (an empty format leaves it as it is).</summary>
+		private string f(string value, string fromFormat, string toFormat) {
+			if (W(value) == 0 || W(fromFormat) == 0 || W(toFormat) == 0) return value ?? "";
+			DateTime time;
+			if (!DateTime.TryParseExact(value, fromFormat, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out time)) return value;
+			return time.ToString(toFormat, CultureInfo.InvariantCulture);
+		}
+
+		/// <summary>The upload's remote path in folder + name form (a local name under a remote folder).</summary>
+		private void U(TextBuffer2 output, string localPath, string remotePath, bool folder) {
+			TextBuffer2 name = new TextBuffer2();
+			TextBuffer2 parent = new TextBuffer2();
+			SplitPath(localPath, parent, name, folder);
+			output.S(remotePath);
+			if (output.W() == 0 || !output.ee("/")) output.r('/');
+			output.v(name.K());
+		}
+
+		/// <summary>Each fragment of a session upload goes out through WriteChunkAsync (upload_session/start, then append_v2).</summary>
+		protected internal override Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) { return WriteChunkAsync(fragment, totalLength); }
+
+		/// <summary>The per-request flags are cleared with the request state.</summary>
+		protected internal override void ResetRequestState() {
+			uploadStarted = false;
+			uploadFinished = false;
+			rawRequest = false;
+			base.ResetRequestState();
+		}
+
+		/// <summary>Downloads the file at path (FileDownloader's entry): files/download with the path in the "arg" header.</summary>
+		public Task DownloadFileAsync(string path) { return DownloadResourceAsync(path); }
+	}
+}
