@@ -34,6 +34,10 @@ namespace CloudStorage {
 		public int g() { return (int)Z(); }
 		/// <summary>Drops the parsed response.</summary>
 		public void r() { ResponseJson.r(); }
+		/// <summary>The selected JSON value is null.</summary>
+		public bool pJ() { return ResponseJson.v != null && ResponseJson.Lh() == "null"; }
+		/// <summary>The selected JSON value is true.</summary>
+		public new bool v() { return S(); }
 
 		/// <summary>Adds a query parameter of the next request.</summary>
 		public void jR(string name, string value) { AddHeader(name, value); }
@@ -100,7 +104,29 @@ namespace CloudStorage {
 		public string r() { return writer.GetOutput(); }
 		public Task WriteStartObjectAsync() { return Lq(); }
 		public Task WriteEndObjectAsync() { return LE(); }
+		public Task BeginObjectAsync() { return Lq(); }
+		public Task EndObjectAsync() { return LE(); }
+		public Task BeginArrayAsync() { return Lr(); }
+		public Task EndArrayAsync() { return Ln(); }
+		public Task WriteNameAsync(string name) { return W(name); }
+		public Task WritePropertyNameAsync(string name) { return W(name); }
+		/// <summary>A value under the pending name (or an array item): kind 3 written as it is (a number), else a string.</summary>
+		public Task WriteValueAsync(string value, int kind) {
+			string name = TakeName();
+			if (kind == 3) writer.Raw(name, string.IsNullOrEmpty(value) ? "null" : value);
+			else writer.String(name, value);
+			return Task.FromResult(0);
+		}
+		/// <summary>A string array under name (the pending name when name is empty); type 2: left out when empty.</summary>
+		public async Task WriteArrayAsync(string name, StringList2 values, int type) {
+			if (!string.IsNullOrEmpty(name)) pendingName = name;
+			if (type == 2 && values.U() == 0 && !string.IsNullOrEmpty(name)) { pendingName = null; return; }
+			await Lr();
+			for (int index = 0; index < values.U(); index++) await C(values.U(index), 0);
+			await Ln();
+		}
 		public string ToJson() { return r(); }
+		public string GetText() { return r(); }
 	}
 
 	/// <summary>Reads a JSON text given by p() (LP parses it) and its values by path: C selects, Y gives the value,
@@ -118,5 +144,8 @@ namespace CloudStorage {
 		public JsonNode M() { return reader.v; }
 		/// <summary>Reads JSON (true).</summary>
 		public void e(bool json) { reader.b(json); }
+		public void Load(string value) { p(value); }
+		public Task ParseAsync() { return LP(); }
+		public void SelectPath(string path) { C(path); }
 	}
 }

@@ -98,8 +98,6 @@ namespace CloudStorage {
 		private void n(string value) { latestCursor.S(value); }
 		private new void p(string value) { continueCursor.S(value); }
 		private void ee(string value) { searchCursor.S(value); }
-		/// <summary>The selected JSON value is true.</summary>
-		private bool v() { return S(); }
 		private bool ReadBool() { return S(); }
 		private string ReadText() { return I(); }
 		private string GetText() { return I(); }

@@ -16,6 +16,7 @@ namespace CloudStorage {
 		/// <summary>Takes the path of another holder.</summary>
 		public void C(LocalFileHolder other) { path = other == null ? "" : other.path; }
 		public string Vy() { return path; }
+		public int Size() { return path.Length; }
 		/// <summary>Appends text to the path (an extension, for Dropbox's exports).</summary>
 		public void q(string text) { path += text ?? ""; }
 	}

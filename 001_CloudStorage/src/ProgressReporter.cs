@@ -19,5 +19,11 @@ namespace CloudStorage {
 			last = percent;
 			if (host != null) host.k(percent);
 		}
+
+		/// <summary>Starts over (a client's reinitialization): the next percentage is reported whatever it is.</summary>
+		public System.Threading.Tasks.Task Y() {
+			last = -1;
+			return System.Threading.Tasks.Task.FromResult(0);
+		}
 	}
 }

@@ -28,39 +28,15 @@ namespace CloudStorage {
 
 
     private Task SetFolderAsync(string aa, bool ab) {
-      SharedLinkOperation ad = new SharedLinkOperation();
-      ad.Builder = AsyncTaskMethodBuilder.Create();
-      ad.Client = this;
-      ad.path = aa;
-      ad.UseExistingLink = ab;
-      ad.State = -1;
-      ad.Builder.Start<SharedLinkOperation>(ref ad);
-      return ad.Builder.Task;
+      return SharedLinkOperation(aa, ab);
     }
 
     private Task SendRequestAsync(string aa, string ab, string ad, TextBuffer2 af, string ah) {
-      MultipartUploadOperation aj = new MultipartUploadOperation();
-      aj.Builder = AsyncTaskMethodBuilder.Create();
-      aj.Client = this;
-      aj.remotePath = aa;
-      aj.fileName = ab;
-      aj.revision = ad;
-      aj.Attributes = af;
-      aj.Content = ah;
-      aj.State = -1;
-      aj.Builder.Start<MultipartUploadOperation>(ref aj);
-      return aj.Builder.Task;
+      return MultipartUploadOperation(aa, ab, ad, af, ah);
     }
 
     protected internal override Task UploadChunkAsync(ByteBuffer2 aa, long ab) {
-      UploadChunkOperation ad = new UploadChunkOperation();
-      ad.Builder = AsyncTaskMethodBuilder.Create();
-      ad.Client = this;
-      ad.Chunk = aa;
-      ad.TotalSize = ab;
-      ad.State = -1;
-      ad.Builder.Start<UploadChunkOperation>(ref ad);
-      return ad.Builder.Task;
+      return UploadChunkOperation(aa, ab);
     }
 
     /// <summary>
@@ -760,14 +736,8 @@ namespace CloudStorage {
       }
     }
 
-    protected internal override Task ApplyQueryAsync(TextBuffer2 aa) {
-      ResponseStateMachine ab = new ResponseStateMachine();
-      ab.Builder = AsyncTaskMethodBuilder.Create();
-      ab.Owner = this;
-      ab.Log = aa;
-      ab.State = -1;
-      ab.Builder.Start<ResponseStateMachine>(ref ab);
-      return ab.Builder.Task;
+    protected internal override Task HandleRemoteErrorAsync(TextBuffer2 aa) {
+      return ThrowErrorResponseAsync(aa);
     }
   }
 }

@@ -59,7 +59,7 @@ namespace CloudStorage
 			return fileId;
 		}
 
-		internal async Task ApplyPatchAsync(ItemEntry item, bool recursive)
+		internal async Task ApplyPatchAsync(ItemFilter item, bool recursive)
 		{
 			TextBuffer2 message = new TextBuffer2();
 
@@ -96,7 +96,7 @@ namespace CloudStorage
 			await jsonWriter.EndObjectAsync();
 		}
 
-		internal async Task WriteItemValueAsync(ItemEntry item, bool skipCheck)
+		internal async Task WriteItemValueAsync(ItemFilter item, bool skipCheck)
 		{
 			// Type 2 values are comma-separated lists sent as a JSON array, unless the caller
 			// passes skipCheck.
@@ -176,7 +176,7 @@ namespace CloudStorage
 				for (int fileIndex = 0; fileIndex < idList.Count(); fileIndex++)
 				{
 					int fileId = idList.GetInt(fileIndex);
-					ItemEntry item = GetMetadataItem(fileId, resourceId, scope, template, true);
+					ItemFilter item = GetMetadataItem(fileId, resourceId, scope, template, true);
 					if (item != null)
 					{
 						await ApplyPatchAsync(item, isProperties);
@@ -188,7 +188,7 @@ namespace CloudStorage
 			{
 				for (int itemIndex = 0; itemIndex < metadataItems.Count; itemIndex++)
 				{
-					ItemEntry currentItem = GetMetadataItem(itemIndex, resourceId, scope, template, isJson);
+					ItemFilter currentItem = GetMetadataItem(itemIndex, resourceId, scope, template, isJson);
 					if (currentItem == null)
 					{
 						continue;
@@ -238,7 +238,7 @@ namespace CloudStorage
 				// leaves them pending for a retry.
 				for (int patchIndex = 0; patchIndex < indices.Count(); patchIndex++)
 				{
-					((ItemEntry)metadataItems[indices.Get(patchIndex)]).SetState(0);
+					((ItemFilter)metadataItems[indices.Get(patchIndex)]).SetState(0);
 				}
 			}
 			finally

@@ -20,7 +20,7 @@ namespace CloudStorage {
       TextBuffer2 Request = new TextBuffer2();
       p("", FolderPath, Request);
       if (!jV(icp, "fields")) {
-        jR("fields", R.K());
+        jR("fields", defaultResourceFields.K());
       }
       try {
         ddb = true;
@@ -106,7 +106,7 @@ namespace CloudStorage {
       }
       // Version listings are sent without the "fields" parameter.
       if (Mode != 3) {
-        jR("fields", R.K());
+        jR("fields", defaultResourceFields.K());
       }
       dcy = true;
       await T(Request.K(), 1, "");

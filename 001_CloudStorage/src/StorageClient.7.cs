@@ -206,7 +206,7 @@ namespace CloudStorage
                         case StepTimestamps:
                             // This timestamp is written for both new files and new versions; the
                             // created time below is only set for new files.
-                            if (Suspend(Owner.f("content_modified_at", Owner.Q.K(), 2), 5, ref state, ref step)) return false;
+                            if (Suspend(Owner.f("content_modified_at", Owner.clientModifiedTime.K(), 2), 5, ref state, ref step)) return false;
                             break;
                         case 5:
                             Resume(ref state);
@@ -319,7 +319,7 @@ namespace CloudStorage
                             Resume(ref state);
                             // The attributes object is written only when a modified time is set;
                             // otherwise the commit body holds only the parts list.
-                            if (Owner.Q.W() <= 0)
+                            if (Owner.clientModifiedTime.W() <= 0)
                             {
                                 step = StepCommitParts;
                                 break;
@@ -332,7 +332,7 @@ namespace CloudStorage
                             break;
                         case 17:
                             Resume(ref state);
-                            if (Suspend(Owner.i("content_modified_at", Owner.Q.K()), 18, ref state, ref step)) return false;
+                            if (Suspend(Owner.i("content_modified_at", Owner.clientModifiedTime.K()), 18, ref state, ref step)) return false;
                             break;
                         case 18:
                             Resume(ref state);

@@ -91,7 +91,7 @@ throw new ApiException(600, message.GetValue());
 
 }
 
-internal sealed class TransferState : System.ICloneable {
+internal sealed partial class TransferState : System.ICloneable {
 private long size = 0;
 private int kind = 0;
 private int attempts = 0;
@@ -249,7 +249,7 @@ return this.MemberwiseClone();
 
 }
 
-internal sealed class ItemFilter : System.ICloneable {
+internal sealed partial class ItemFilter : System.ICloneable {
 private int mode = 0;
 private int flags = 0;
 private TextBuffer2 includePattern = new TextBuffer2();
@@ -356,7 +356,7 @@ return this.MemberwiseClone();
 
 }
 
-internal sealed class FileRequestOptions : System.ICloneable {
+internal sealed partial class FileRequestOptions : System.ICloneable {
 private int type = 0;
 private bool isEmailRequired = false;
 private bool isDescriptionRequired = false;

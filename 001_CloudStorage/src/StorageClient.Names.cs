@@ -1,0 +1,200 @@
+using System.Runtime.CompilerServices;
+using System.Threading.Tasks;
+
+// StorageClient's (Box API 2.0) second names: the short and the readable names under which its files reach its
+// own settings, lists, formats and steps, the other half of its upload machine, and its launchers.
+namespace CloudStorage {
+	internal partial class StorageClient {
+		private readonly MultipartForm multipartForm = new MultipartForm();
+		private ByteBuffer2 uploadBuffer = new ByteBuffer2();
+		/// <summary>Paging: the items marker/offset, the search and the versions offsets, and the last listing mode.</summary>
+		private new TextBuffer2 V = new TextBuffer2();
+		private TextBuffer2 dcr = new TextBuffer2();
+		private TextBuffer2 dcu = new TextBuffer2();
+		private int dda = -1;
+		/// <summary>A folder's own record is being read (its trash fallback).</summary>
+		private bool ddb;
+		private bool isDownload;
+
+		private ObjectList2 dcd { get { return webhookList; } }
+		private ObjectList2 dcc { get { return folderItems; } }
+		private ObjectList2 icp { get { return AdditionalHeaders; } }
+		private TransferState dca { get { return pageMetadata; } }
+		private TextBuffer2 dcj { get { return queryBuilder; } }
+		private TextBuffer2 dct { get { return sessionTimestamp; } }
+		private TextBuffer2 dcq { get { return linkBuilder; } }
+		private TextBuffer2 dcp { get { return sessionEndpointsStatus; } }
+		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
+		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
+		private TextBuffer2 itemIds { get { return bodyBuilder; } }
+		private TextBuffer2 ics { get { return tempBuilder2; } }
+		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
+		private new TextBuffer2 y { get { return scratchBuilder; } }
+		private ByteBuffer2 dco { get { return uploadBuffer; } }
+		private ByteBuffer2 transferStream { get { return thumbnailBytes; } }
+		private int dck { get { return downloadType; } }
+		private int dcs { get { return thumbnailSize; } }
+		private new int A { get { return thumbnailFormat; } }
+		private int dcl { get { return maxResults; } }
+		private int dcm { get { return maxSearchResults; } }
+		private int sharedLinkAccess { get { return createLinkAccess; } }
+		private bool sharedLinkCanDownload { get { return isInitialized; } }
+		private TextBuffer2 sharedLinkPassword { get { return urlBuilder; } }
+		private TextBuffer2 sharedLinkUnsharedAt { get { return tempBuilder; } }
+		private bool computeContentMd5 { get { return isConnected; } }
+		/// <summary>The request goes without the client's query items (folderItems).</summary>
+		private bool dcy { get { return isRefreshing; } set { isRefreshing = value; } }
+		private bool dcz { get { return isRefreshing; } set { isRefreshing = value; } }
+		private bool transferActive { get { return isRefreshing; } set { isRefreshing = value; } }
+		private bool iby { get { return AccumulatePages; } }
+		private JsonBodyWriter jsonWriter { get { return dud; } }
+		private JsonBodyReader jsonParser { get { return due; } }
+
+		private void q(string value) { V.S(value); }
+		private int StringLength(string value) { return W(value); }
+		private int TextLength(string value) { return W(value); }
+		private int CompareText(string a, string b) { return ((CharsetHolder)this).C(a, b); }
+		private int CompareValues(string a, string b) { return ((CharsetHolder)this).C(a, b); }
+		private void RequireValue(string value, string message) { CheckNotEmpty(value, message); }
+		private void U(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty) { ValidateParameter(parameterName, value, allowFile, allowFolder, allowEmpty); }
+		private void CheckValidResourceId(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty) { ValidateParameter(parameterName, value, allowFile, allowFolder, allowEmpty); }
+		private void p(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
+		private void BuildUrl(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
+		private void BuildResourceUrl(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
+		private string mp(string resourceId) { return StripResourcePrefix(resourceId); }
+		private string ResolveParentId(string resourceId) { return StripResourcePrefix(resourceId); }
+		private bool mq(string resourceId) { return IsFileId(resourceId); }
+		private bool mN(string resourceId) { return IsFolderId(resourceId); }
+		private int mS(string value) { return GetAdminRole(value); }
+		private int mR(string value) { return GetDeleteRestriction(value); }
+		private FileRequestOptions mH(string id) { return FindWebhook(id); }
+		private FileRequestOptions FindItem(string id) { return FindWebhook(id); }
+		private ItemFilter GetMetadataItem(int index, string parent, string scope, string template, bool allowAnyMode) { return FindMetadataItem(index, parent, scope, template, allowAnyMode); }
+		private void GetOperationName(int operation, TextBuffer2 target) { AppendPatchOperation(operation, target); }
+		private void FormatAccessLevel(int value, TextBuffer2 target) { AppendCollaborationRole(value, target); }
+		private bool jV(ObjectList2 list, string name) { return ContainsHeader(list, name); }
+		private int jG(ObjectList2 list, string name) { return FindHeaderIndex(list, name); }
+		private void jM(string name, string value) { AddHeaderIfValue(name, value); }
+		private string cW(string name) { return GetHeaderValue(name); }
+		private void I(StringList2 values, string delimiter, TextBuffer2 output) { WriteJoinedValues(values, delimiter, output); }
+		private void GE() { Reset(); }
+		private void PrepareJsonBody() { K(); }
+		private void PrepareRequest() { K(); }
+		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
+		private string GetOtherHeaders() { return tC(); }
+		private void SetOtherHeaders(string value) { ih(value); }
+		private void SetContentType(string value) { LX(value); }
+		private void SetRequestUrl(string url) { LW(url); }
+		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
+		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
+		private void ResetResponse() { r(); }
+		private string GetNodeValue() { return I(); }
+		private Task<bool> HasNodeAsync(string path) { return l(path); }
+		private Task<bool> HasJsonValueAsync(string path) { return l(path); }
+		/// <summary>True when the value at path is there and is a whole number; it is then selected.</summary>
+		private async Task<bool> HasJsonIntegerAsync(string path) {
+			if (!await l(path)) return false;
+			long number;
+			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
+		}
+		private int GetJsonInt() { return g(); }
+		private void SelectJsonPath(string path) { SelectPath(path); }
+		/// <summary>Selects sub under prefix of the response.</summary>
+		private void Q(string prefix, string sub) { SelectPath(prefix + sub); }
+		private bool HasErrorResponse() {
+			string code = ParseStatusCode(GetStatusLine());
+			return !code.StartsWith("2", System.StringComparison.Ordinal);
+		}
+		private void BuildErrorMessage(TextBuffer2 output) { ReadBodyText(output); }
+		private Task ReadResponseAsync(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
+		private Task TransferAsync(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
+		private Task SendRequestAsync(string url, int method, string body) { return T(url, method, body); }
+		private Task WritePropertyAsync(string name, string value) { return i(name, value); }
+		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }
+		private Task WriteValuePropertyAsync(string name, string value, int type) { return f(name, value, type); }
+		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }
+		private Task WriteBoolPropertyAsync(string name, bool value) { return R(name, value); }
+		private Task WriteNullAsync(string name) { return f(name, "null", 1); }
+		private Task WriteArrayAsync(string name, StringList2 values, int type) { return dud.WriteArrayAsync(name, values, type); }
+		/// <summary>The selected JSON array's values.</summary>
+		private void M(StringList2 values) {
+			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.b(node.Z());
+		}
+		/// <summary>A content digest of data (or the file): SHA-1, base64 unless hex, as Box's Digest and Content-MD5 take it.</summary>
+		private void ComputeDigest(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) {
+			ComputeFileHash(sha1 ? "SHA1" : "MD5", fileName, data, null, false, hexOutput, output);
+		}
+		private void b(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) { ComputeDigest(data, fileName, hexOutput, sha1, output); }
+		private bool eo() { return UsePlatformHash; }
+		private void JK(bool value) { SetUsePlatformHash(value); }
+		/// <summary>The thumbnail's file extension: 0 jpg, 1 png.</summary>
+		private void r(int format, TextBuffer2 output) { output.S(format == 1 ? "png" : "jpg"); }
+		/// <summary>The thumbnail's edge in pixels for ThumbnailSize 0-6.</summary>
+		private void W(int size, TextBuffer2 output) {
+			int[] edges = { 32, 64, 94, 160, 320, 1024, 2048 };
+			output.S(edges[size < 0 || size >= edges.Length ? 0 : size].ToString(System.Globalization.CultureInfo.InvariantCulture));
+		}
+		/// <summary>The sync_state text of a GetSyncState value.</summary>
+		private void FormatSyncState(int value, TextBuffer2 output) {
+			output.S(value == 3 ? "partially_synced" : value == 2 ? "not_synced" : value == 1 ? "synced" : "");
+		}
+
+		private Task S(string prefix, FileRequestOptions item) { return ParseResourceAsync(prefix, item); }
+		private Task ReadJsonIntoAsync(string prefix, FileRequestOptions item) { return ParseResourceAsync(prefix, item); }
+		private Task T(string path, FileRequestOptions item) { return RefreshFolder(path, item); }
+		private Task f(string path, FileRequestOptions item) { return FetchItem(path, item); }
+		private Task SendItemRequestAsync(FileRequestOptions item, bool nameOnly) { return ApplyResourceAsync(item, nameOnly); }
+		private Task LoadItemAsync(FileRequestOptions item, bool nameOnly) { return ApplyResourceAsync(item, nameOnly); }
+		private Task<string> mb(bool isFile) { return ParseResourceIdAsync(isFile); }
+		private Task<string> ReadFileIdAsync(bool isFile) { return ParseResourceIdAsync(isFile); }
+		private Task x(string resourceId, string scope, string template, bool isJson) { return MetadataUpdateAsync(resourceId, scope, template, isJson); }
+		private Task Y(string url, bool resume, long length) { return DownloadRangeAsync(url, resume, length); }
+		private Task<long> ee(string fileId, string version) { return ReadSizeAsync(fileId, version); }
+		private Task ep(string resourceId, bool useExistingLink) { return SetFolderAsync(resourceId, useExistingLink); }
+		private Task mC(IUserInfoSink sink) { return LoadUserInfo(sink); }
+		private Task mT(string folderId) { return LoadEntries(folderId); }
+		private Task mX(TextBuffer2 next) { return UpdatePagingAsync(next); }
+		private Task BuildRequestAsync(TextBuffer2 next) { return UpdatePagingAsync(next); }
+		private Task ReadMetadataAsync(int mode, string folderId) { return ListItems(mode, folderId); }
+		private Task mI(TextBuffer2 parts) { return ListUploadedFragmentsAsync(parts); }
+		private Task Z(string url, string body) { return CompleteRequestAsync(url, body); }
+		private Task T(string url, string fileName, string revision, TextBuffer2 attributes, string content) { return SendRequestAsync(url, fileName, revision, attributes, content); }
+
+		// ClientBase's request step, as StorageClient does it.
+		protected internal override Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) { return UploadFragmentAsync(url, method, data, length, retry); }
+		protected internal override Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) { return UploadChunkAsync(fragment, totalLength); }
+
+		/// <summary>Sets the client up: its settings to their defaults, then its authorizer.</summary>
+		private Task InitializeAsync() {
+			InitializeStateMachine machine = new InitializeStateMachine();
+			machine.builder = AsyncTaskMethodBuilder.Create();
+			machine.session = this;
+			machine.state = -1;
+			machine.builder.Start(ref machine);
+			return machine.builder.Task;
+		}
+
+		private sealed partial class UploadStateMachine {
+			public int State;
+			public AsyncTaskMethodBuilder Builder;
+			public StorageClient Owner;
+			public FileRequestOptions Request;
+			public bool IsNewVersion;
+			private TextBuffer2 SessionBody;
+			private TextBuffer2 HeaderBuilder;
+			private TextBuffer2 ExtraHeaders;
+			private TextBuffer2 BodyBuilder;
+			private TextBuffer2 UrlBuilder;
+			private TextBuffer2 RequestHeaders;
+			private TextBuffer2 DigestBuilder;
+			private bool IsResume;
+			private bool IsSessionCreated;
+			private bool IsChunked;
+			private bool UseSha1;
+			private long FileSize;
+			private long ResumeOffset;
+			private TaskAwaiter Awaiter;
+		}
+	}
+}
