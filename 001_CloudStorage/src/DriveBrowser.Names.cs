@@ -4,7 +4,9 @@ using System.Threading.Tasks;
 // DriveBrowser's (OneDrive over Microsoft Graph) second names: the short names under which its files reach its own
 // fields and steps, the launchers of its async steps, and the public download entry that FileDownloader calls.
 namespace CloudStorage {
-	internal partial class DriveBrowser {
+	internal partial class DriveBrowser : IDriveSource {
+		bool IDriveSource.IsTransferring() { return IsTransferring(); }
+
 		// Paging state: continuation links of the delta, children, search and drive listings.
 		private TextBuffer2 enx = new TextBuffer2();
 		private TextBuffer2 eog = new TextBuffer2();

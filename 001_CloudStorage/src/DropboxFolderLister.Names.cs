@@ -5,7 +5,9 @@ using System.Threading.Tasks;
 // DropboxFolderLister's (Dropbox API v2) second names: the short and the readable names under which its files
 // reach its own settings, cursors and steps, and the download entry that FileDownloader calls.
 namespace CloudStorage {
-	internal partial class DropboxFolderLister {
+	internal partial class DropboxFolderLister : ISharedLinkOwner {
+		bool ISharedLinkOwner.IsTransferring() { return IsTransferring(); }
+
 		// Settings (CommandRequest names in SendRequestBodyAsyncState).
 		private bool isFirstPage;        // AllowCopySharedFolders
 		private bool hasMore;            // AllowFolderDownloads

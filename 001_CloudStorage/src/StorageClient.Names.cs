@@ -4,7 +4,10 @@ using System.Threading.Tasks;
 // StorageClient's (Box API 2.0) second names: the short and the readable names under which its files reach its
 // own settings, lists, formats and steps, the other half of its upload machine, and its launchers.
 namespace CloudStorage {
-	internal partial class StorageClient {
+	internal partial class StorageClient : IMetadataOwner {
+		/// <summary>Listing is suppressed while a folder's own record is read (RefreshFolder).</summary>
+		bool IMetadataOwner.IsFlagged { get { return ddb; } }
+
 		private readonly MultipartForm multipartForm = new MultipartForm();
 		private ByteBuffer2 uploadBuffer = new ByteBuffer2();
 		/// <summary>Paging: the items marker/offset, the search and the versions offsets, and the last listing mode.</summary>
