@@ -107,7 +107,7 @@ finally {ih(parentQuery.K());GE();
 }
 }
 
-private async Task DownloadFileAsync(string fileId)
+internal async Task DownloadFileAsync(string fileId)
 {
 if (((CharsetHolder)this).W(fileId) == 0) throw new ApiException(604, "FileId must be specified when calling this method.");
 // Folders are rejected before any request is built.
