@@ -35,7 +35,7 @@ namespace CloudStorage {
 		/// <summary>Drops the parsed response.</summary>
 		public void r() { ResponseJson.r(); }
 		/// <summary>The selected JSON value is null.</summary>
-		public bool pJ() { return ResponseJson.v != null && ResponseJson.Lh() == "null"; }
+		public bool pJ() { return ResponseJson.v != null && ResponseJson.v.e() == 5; }
 		/// <summary>The selected JSON value is true.</summary>
 		public new bool v() { return S(); }
 
