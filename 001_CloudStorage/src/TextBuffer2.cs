@@ -51,7 +51,8 @@ namespace CloudStorage {
 		public void AssignBytes(byte[] data) { S(data == null ? "" : Encoding.UTF8.GetString(data)); }
 		public void I(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
 		public void I(long value) { S(value.ToString()); }
-		public void I() { sb.Clear(); }
+		/// <summary>Trims the text (the clients call it on a URL before they split its query).</summary>
+		public void I() { x(); }
 		public void Format(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
 		public void SetFormat(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
 		/// <summary>Fills the text with count copies of c (used to mask a secret of that length).</summary>
