@@ -97,6 +97,8 @@ namespace CloudStorage {
 		private Task a(string url, string authorization) { return ValidateUploadAsync(url, authorization); }
 		private int x(string method, int defaultMethod) { return ParseHttpMethod(method, defaultMethod); }
 		private new void eh() { ResetRequestState(); }
+		/// <summary>Ends a request: its headers and parameters are dropped.</summary>
+		private void GE() { ResetRequest(); }
 		private void ce(TextBuffer2 body) { ReadBodyText(body); }
 		private Task Gs(TextBuffer2 body) { return ParseResponseAsync(body); }
 		/// <summary>The selected message is empty.</summary>

@@ -82,6 +82,8 @@ namespace CloudStorage {
 		private Task SendRequest(string path, int method, string body) { return SendCommandAsync(path, method, body); }
 		private void ClearState() { ResetRequestState(); }
 		private new void eh() { ResetRequestState(); }
+		/// <summary>Ends a request: its headers and parameters are dropped.</summary>
+		private void GE() { ResetRequest(); }
 		private string cW(string name) { return GetHeaderValue(name); }
 		private string GetResponseHeader(string name) { return GetHeaderValue(name); }
 		private string GetOtherHeaders() { return tC(); }
