@@ -84,7 +84,8 @@ namespace CloudStorage {
 		}
 
 		/// <summary>One signed request: the query (AdditionalHeaders; a parameter without value is a sub-resource
-		/// such as "?compliance") joins the URL, then x-amz-date, x-amz-content-sha256 and Authorization are added.</summary>
+		/// such as "?compliance") joins the URL, then x-amz-date, x-amz-content-sha256 and Authorization are added to the request's
+		/// headers, which go out as its other headers.</summary>
 		protected internal override Task SendChunkAsync(string command, int expectedCode, byte[] data, int length, bool flag) {
 			if (data == null) data = CharsetHolder.awa;
 			if (length < 0 || length > data.Length) length = data.Length;
@@ -108,11 +109,14 @@ namespace CloudStorage {
 			TextBuffer authorization = new TextBuffer();
 			signer.SetCredentials(accessKey, secretKey, "s3");
 			signer.Sign(false, methodName.K(), region, address.ToString(), query, headers, payloadHash, authorization);
+			// The request's headers (Destination, Overwrite ... and the signature's) go out as the other headers.
+			StringBuilder lines = new StringBuilder();
 			for (int index = 0; index < headers.Count; index++) {
 				NameValuePair header = (NameValuePair)headers[index];
-				if (header.GetName().StartsWith("x-amz-", StringComparison.Ordinal)) AddRequestHeader(header.GetName(), header.GetValue());
+				lines.Append(header.GetName()).Append(": ").Append(header.GetValue()).Append("\r\n");
 			}
-			AddRequestHeader("Authorization", authorization.GetText());
+			lines.Append("Authorization: ").Append(authorization.GetText()).Append("\r\n");
+			ih(lines.ToString());
 			return base.SendChunkAsync(address.ToString(), expectedCode, data, length, flag);
 		}
 
