@@ -24,8 +24,6 @@ namespace CloudStorage {
 		private readonly TextBuffer2 scratch = new TextBuffer2();
 		private readonly TextBuffer2 customResponse = new TextBuffer2();
 		private int lastListMode = -1;
-		/// <summary>1 when a download is authorized by the DownloadAuthToken setting rather than the account token.</summary>
-		private int P;
 		private B2JsonWriter jsonWriter;
 
 		private B2JsonWriter dud { get { return jsonWriter ?? (jsonWriter = new B2JsonWriter(RequestJson)); } }
@@ -64,6 +62,9 @@ namespace CloudStorage {
 		/// <summary>The byte range of a copy ("bytes=first-last"), from the transfer's range settings.</summary>
 		private TextBuffer2 icg { get { TextBuffer2 range = new TextBuffer2(); BuildRangeHeader(range); return range; } }
 		private int intOperation { get { return authStage; } set { authStage = value; } }
+		/// <summary>The authorization stage too: 1 when a download is authorized by the DownloadAuthToken setting, so the
+		/// request keeps that token rather than the account's.</summary>
+		private int P { get { return authStage; } set { authStage = value; } }
 		private long chunkSize_ { get { return simpleUploadLimit; } }
 		private ByteBuffer2 localFile_ { get { return bufferedData; } }
 		private TextBuffer2 remotePath_ { get { return targetPath; } }
