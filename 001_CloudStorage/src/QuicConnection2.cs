@@ -12,13 +12,13 @@ namespace CloudStorage
         private long initialPacketNumber;
         private bool reservedFlag;
         internal TlsSession2 tls;
-        private TransportParameters2 localParams;
-        private TransportParameters2 peerParams;
-        private ConnectionIdSet connectionIds;
+        private TransportParameters localParams;
+        private TransportParameters peerParams;
+        private ConnectionIdSource connectionIds;
         private StreamTable streams;
         private AckTracker ackTracker;
         private LossDetector2 lossDetector;
-        private RttEstimator2 rtt;
+        private RttEstimator rtt;
         private CongestionController congestion;
         private FlowController flowControl;
         private bool isClosing;
@@ -52,8 +52,8 @@ namespace CloudStorage
         private int connectionTimeoutSeconds;
         private int maxCloseDelaySeconds;
         private PacketBuffer sendBuffer;
-        private CryptoReassembler initialCrypto;
-        private CryptoReassembler handshakeCrypto;
+        private CryptoStream initialCrypto;
+        private CryptoStream handshakeCrypto;
         private ObjectList queuedHandshakePackets;
         private ObjectList queuedAppPackets;
         private long pendingStreamId;
@@ -69,13 +69,13 @@ namespace CloudStorage
             initialPacketNumber = 1;
             reservedFlag = false;
             this.tls = null;
-            localParams = new TransportParameters2();
+            localParams = new TransportParameters();
             this.peerParams = null;
-            connectionIds = new ConnectionIdSet();
+            connectionIds = new ConnectionIdSource();
             streams = null;
             ackTracker = null;
             lossDetector = null;
-            rtt = new RttEstimator2();
+            rtt = new RttEstimator();
             congestion = null;
             flowControl = null;
             isClosing = false;
@@ -109,8 +109,8 @@ namespace CloudStorage
             connectionTimeoutSeconds = 0;
             maxCloseDelaySeconds = 3;
             sendBuffer = new PacketBuffer(new byte[1500]);
-            initialCrypto = new CryptoReassembler();
-            handshakeCrypto = new CryptoReassembler();
+            initialCrypto = new CryptoStream();
+            handshakeCrypto = new CryptoStream();
             queuedHandshakePackets = new ObjectList();
             queuedAppPackets = new ObjectList();
             pendingStreamId = 0;
@@ -137,7 +137,7 @@ namespace CloudStorage
         }
         public int GetMaxPacketSize()
         {
-            return localParams.G;
+            return localParams.i;
         }
         public long GetStreamReceiveWindow()
         {
@@ -245,8 +245,8 @@ namespace CloudStorage
             else if (setting.l("IdleTimeout"))
             {
                 if (setting.p())
-                    return localParams.qpm.ToString() ?? "";
-                localParams.qpm = setting.W();
+                    return localParams.H.ToString() ?? "";
+                localParams.H = setting.W();
             }
             else if (setting.l("KeepAlive"))
             {
@@ -540,7 +540,7 @@ namespace CloudStorage
                 // The close delay is three times the RTT estimate, capped at maxCloseDelaySeconds.
                 // Example: an estimate of 2000 ms gives 6000 ms, which a cap of 3 s cuts to 3000
                 // ms. A negative setting removes the cap.
-                long delay = 3 * rtt.g(GetPeerParams() == null ? 0 : GetPeerParams().t);
+                long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().O);
                 if (maxCloseDelaySeconds >= 0 && delay > maxCloseDelaySeconds * 1000)
                     delay = maxCloseDelaySeconds * 1000;
                 long deadline = delay + ArrayUtil.p();
@@ -596,7 +596,7 @@ namespace CloudStorage
                 InitialPacket2 initial = (InitialPacket2)packet;
 
                 // The connection id from the peer's Initial is recorded before frame processing.
-                connectionIds.C(initial.g());
+                connectionIds.U(initial.g());
             }
             else if (packet is RetryPacket2)
             {
@@ -604,7 +604,7 @@ namespace CloudStorage
                 // numbering for the new attempt.
                 ackTracker = new AckTracker(this);
                 RetryPacket2 retry = (RetryPacket2)packet;
-                connectionIds.C(retry.g());
+                connectionIds.U(retry.g());
                 // Only the first Retry, while state is 1, is honoured; later ones are reported and
                 // dropped.
                 if (!(state == 1))
@@ -615,7 +615,7 @@ namespace CloudStorage
 
                 byte[] retryToken = retry.U();
                 byte[] integrityTag = retry.M();
-                byte[] originalConnectionId = connectionIds.M();
+                byte[] originalConnectionId = connectionIds.H();
                 byte[] expectedTag = this.tls.U(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
@@ -713,10 +713,10 @@ namespace CloudStorage
                         CryptoFrame cryptoFrame = (CryptoFrame)frame;
                         if (packet is InitialPacket2 || packet is HandshakePacket2)
                         {
-                            CryptoReassembler reassembler = (packet is InitialPacket2 ? initialCrypto : handshakeCrypto);
+                            CryptoStream reassembler = (packet is InitialPacket2 ? initialCrypto : handshakeCrypto);
                             // Crypto reassembly returns -1 for a duplicate and 1 for a gap.
                             // Otherwise contiguous bytes are handed to TLS.
-                            int result = reassembler.J(cryptoFrame.C, cryptoFrame.qrr);
+                            int result = reassembler.H(cryptoFrame.C, cryptoFrame.qrr);
                             if (result == -1)
                             {
                                 LogVerbose("Duplicated Crypto frame: " + cryptoFrame);
@@ -727,11 +727,11 @@ namespace CloudStorage
                             }
                             else
                             {
-                                byte[] cryptoData = reassembler.I();
+                                byte[] cryptoData = reassembler.b();
                                 this.tls.M(cryptoData);
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
-                                if (packet is InitialPacket2 && initialCrypto.x() == cryptoData.Length)
+                                if (packet is InitialPacket2 && initialCrypto.U() == cryptoData.Length)
                                     OnKeyAvailable(1);
                                 // Peer transport parameters are applied after Handshake crypto
                                 // data reaches TLS.
@@ -895,7 +895,7 @@ namespace CloudStorage
                         break;
                     case 24:
                         NewConnectionIdFrame newIdFrame = (NewConnectionIdFrame)frame;
-                        connectionIds.K(newIdFrame.W, newIdFrame.K);
+                        connectionIds.g(newIdFrame.W, newIdFrame.K);
                         break;
                     case 25:
                         RaiseError(1999, "Receive unsupported frame: RETIRE_CONN_ID");
@@ -1380,7 +1380,7 @@ namespace CloudStorage
                 case 1:
                 case 2:
                     ObjectList initialFrames = new ObjectList();
-                    localParams.qpn = connectionIds.x();
+                    localParams.hos = connectionIds.x();
                     LogVerbose("Transport Parameter: " + localParams);
                     byte[] clientHello = this.tls.a(localParams);
                     CryptoFrame helloFrame = new CryptoFrame(0, clientHello);
@@ -1623,7 +1623,7 @@ namespace CloudStorage
         {
             return this.tls;
         }
-        public RttEstimator2 GetRttEstimator()
+        public RttEstimator GetRttEstimator()
         {
             return rtt;
         }
@@ -1631,7 +1631,7 @@ namespace CloudStorage
         {
             return flowControl;
         }
-        public TransportParameters2 GetPeerParams()
+        public TransportParameters GetPeerParams()
         {
             return peerParams;
         }
@@ -1804,13 +1804,13 @@ namespace CloudStorage
         {
             peerParams = this.tls.bn();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
-            flowControl.l(peerParams.L);
+            flowControl.l(peerParams.f);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
             // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
             // 10000 → 10000.
-            if (peerParams.qpm != 0 || localParams.qpm != 0)
+            if (peerParams.H != 0 || localParams.H != 0)
             {
-                idleTimeoutMs = (peerParams.qpm < localParams.qpm ? peerParams.qpm : localParams.qpm);
+                idleTimeoutMs = (peerParams.H < localParams.H ? peerParams.H : localParams.H);
             }
             else
             {
@@ -1818,10 +1818,10 @@ namespace CloudStorage
             }
 
             // Local limits bound incoming streams and peer limits bound the streams we open.
-            streams.I(localParams.Y);
-            streams.x(localParams.b);
-            streams.S(peerParams.Y);
-            streams.g(peerParams.b);
+            streams.I(localParams.n);
+            streams.x(localParams.L);
+            streams.S(peerParams.n);
+            streams.g(peerParams.L);
         }
         public void OnHandshakeConfirmed()
         {
@@ -1834,8 +1834,8 @@ namespace CloudStorage
         public void CompleteHandshake()
         {
             handshakeDone = true;
-            initialCrypto.M();
-            handshakeCrypto.M();
+            initialCrypto.T();
+            handshakeCrypto.T();
             DiscardKeys(1);
         }
         public void EnqueueFrame(QuicFrame frame)
@@ -1916,11 +1916,11 @@ namespace CloudStorage
             }
 
             peerParams = null;
-            connectionIds = new ConnectionIdSet();
+            connectionIds = new ConnectionIdSource();
             streams = new StreamTable(this);
             ackTracker = new AckTracker(this);
             lossDetector = new LossDetector2(this);
-            rtt = new RttEstimator2();
+            rtt = new RttEstimator();
             congestion = new CongestionController(this);
             flowControl = new FlowController(this, defaultStreamWindow, maxConnectionWindow);
             pendingSendLevel = 0;
@@ -1936,8 +1936,8 @@ namespace CloudStorage
             lastSendTick = -1;
             lastActivityTick = -1;
             destinationConnectionId = StringUtil.pkc;
-            initialCrypto.M();
-            handshakeCrypto.M();
+            initialCrypto.T();
+            handshakeCrypto.T();
             queuedHandshakePackets.Clear();
             queuedAppPackets.Clear();
         }
