@@ -29,15 +29,15 @@ namespace CloudStorage
         private bool handshakeDone;
         private bool handshakeAcked;
         private System.Collections.Hashtable pendingStreamIds;
-        private ObjectList streamsToSend;
-        private ObjectList pendingFrames;
-        private ObjectList pendingPackets;
+        private ObjectList2 streamsToSend;
+        private ObjectList2 pendingFrames;
+        private ObjectList2 pendingPackets;
         private bool initialKeyDiscarded;
         private bool handshakeKeyDiscarded;
         private long idleTimeoutMs;
         private long lastSendTick;
         private long lastActivityTick;
-        private byte[] destinationConnectionId;
+        private int version;
         private long defaultStreamWindow;
         private long maxConnectionWindow;
         private long streamReceiveWindow;
@@ -51,11 +51,11 @@ namespace CloudStorage
         private bool useBidirectionalStream;
         private int connectionTimeoutSeconds;
         private int maxCloseDelaySeconds;
-        private PacketBuffer sendBuffer;
+        private PacketBuffer2 sendBuffer;
         private CryptoStream initialCrypto;
         private CryptoStream handshakeCrypto;
-        private ObjectList queuedHandshakePackets;
-        private ObjectList queuedAppPackets;
+        private ObjectList2 queuedHandshakePackets;
+        private ObjectList2 queuedAppPackets;
         private long pendingStreamId;
         private byte[] pendingData;
         private int pendingOffset;
@@ -86,15 +86,15 @@ namespace CloudStorage
             this.handshakeDone = false;
             handshakeAcked = false;
             pendingStreamIds = new System.Collections.Hashtable();
-            streamsToSend = new ObjectList();
-            pendingFrames = new ObjectList();
-            pendingPackets = new ObjectList();
+            streamsToSend = new ObjectList2();
+            pendingFrames = new ObjectList2();
+            pendingPackets = new ObjectList2();
             initialKeyDiscarded = false;
             handshakeKeyDiscarded = false;
             idleTimeoutMs = -1;
             lastSendTick = -1;
             this.lastActivityTick = -1;
-            destinationConnectionId = StringUtil.pkc;
+            version = ConnectionBase3.awa;
             defaultStreamWindow = 524288;
             maxConnectionWindow = 15728640;
             streamReceiveWindow = 524288;
@@ -108,11 +108,11 @@ namespace CloudStorage
             useBidirectionalStream = true;
             connectionTimeoutSeconds = 0;
             maxCloseDelaySeconds = 3;
-            sendBuffer = new PacketBuffer(new byte[1500]);
+            sendBuffer = new PacketBuffer2(new byte[1500]);
             initialCrypto = new CryptoStream();
             handshakeCrypto = new CryptoStream();
-            queuedHandshakePackets = new ObjectList();
-            queuedAppPackets = new ObjectList();
+            queuedHandshakePackets = new ObjectList2();
+            queuedAppPackets = new ObjectList2();
             pendingStreamId = 0;
             pendingData = null;
             pendingOffset = 0;
@@ -123,7 +123,7 @@ namespace CloudStorage
             transport = sharedTransport;
             ResetState();
         }
-        public ObjectList GetStreams()
+        public ObjectList2 GetStreams()
         {
             return streams.C();
         }
@@ -332,7 +332,7 @@ namespace CloudStorage
         {
             try
             {
-                PacketBuffer buffer = new PacketBuffer(datagram);
+                PacketBuffer2 buffer = new PacketBuffer2(datagram);
                 jV(remoteHost);
                 this.jy(remotePort);
                 if (this.IsServerRole())
@@ -340,12 +340,12 @@ namespace CloudStorage
                     // Packets are processed one at a time from a datagram that may hold several.
                     // Parsing stops at the first failure or queued packet, and the rest of the
                     // datagram is skipped.
-                    while (buffer.q() > 0)
+                    while (buffer.a() > 0)
                     {
-                        QuicPacket2 packet;
+                        QuicPacket packet;
                         if (!this.handshakeDone)
                         {
-                            int packetType = QuicPacket2.v(buffer);
+                            int packetType = QuicPacket.v(buffer);
                             // Packets whose keys are not ready yet are saved whole and replayed by
                             // OnKeyAvailable. The queued copy is the entire datagram, not just the
                             // remaining bytes.
@@ -367,7 +367,7 @@ namespace CloudStorage
                         packet = null;
                         try
                         {
-                            packet = QuicPacket2.v(buffer, this.tls);
+                            packet = QuicPacket.p(buffer, this.tls);
                         }
                         catch (System.Exception parseError)
                         {
@@ -459,7 +459,7 @@ namespace CloudStorage
                         break;
                     case 1:
                         LogInfo("Start to disconnect from the remote server");
-                        ConnectionCloseFrame closeFrame = new ConnectionCloseFrame(29, 0, "", 0);
+                        ConnectionError closeFrame = new ConnectionError(29, 0, "", 0);
                         this.CloseConnection(true, closeFrame);
                         LogInfo("Disconnect from the remote server successfully");
                         break;
@@ -514,14 +514,14 @@ namespace CloudStorage
         {
         }
 
-        private void CloseConnection(bool local, ConnectionCloseFrame closeFrame)
+        private void CloseConnection(bool local, ConnectionError closeFrame)
         {
             try
             {
                 this.StopSenderThread();
                 if (local)
                 {
-                    this.SendPacket((QuicPacket2)BuildSingleFrameAppPacket(closeFrame));
+                    this.SendPacket((QuicPacket)BuildSingleFrameAppPacket(closeFrame));
                     state = 5;
                 }
                 else
@@ -534,7 +534,7 @@ namespace CloudStorage
                     // A close from the peer on a connected connection surfaces as an exception
                     // carrying the peer's error code. The finally block still tears down and
                     // reports OnClosed.
-                    throw new ServiceException((int)closeFrame.x, closeFrame.g());
+                    throw new ServiceException((int)closeFrame.J, closeFrame.g());
                 }
 
                 // The close delay is three times the RTT estimate, capped at maxCloseDelaySeconds.
@@ -568,20 +568,20 @@ namespace CloudStorage
                 }
 
                 state = 7;
-                this.OnClosed((int)closeFrame.x, ByteArrayHelper.pd(closeFrame.m));
+                this.OnClosed((int)closeFrame.J, ByteArrayHelper.pd(closeFrame.C));
             }
         }
 
-        private void ProcessPacket(QuicPacket2 packet)
+        private void ProcessPacket(QuicPacket packet)
         {
             if (!(VX() < 2))
             {
                 LogVerbose("<==" + packet.ToString());
             }
 
-            if (packet is InitialPacket2)
+            if (packet is InitialPacket)
             {
-                if (packet.U() == 0)
+                if (packet.D() == 0)
                 {
                     LogVerbose("Receive Initial packet without any frames, drop it");
                     return;
@@ -593,18 +593,18 @@ namespace CloudStorage
                     return;
                 }
 
-                InitialPacket2 initial = (InitialPacket2)packet;
+                InitialPacket initial = (InitialPacket)packet;
 
                 // The connection id from the peer's Initial is recorded before frame processing.
-                connectionIds.U(initial.g());
+                connectionIds.U(initial.v());
             }
-            else if (packet is RetryPacket2)
+            else if (packet is RetryPacket)
             {
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
                 ackTracker = new AckTracker(this);
-                RetryPacket2 retry = (RetryPacket2)packet;
-                connectionIds.U(retry.g());
+                RetryPacket retry = (RetryPacket)packet;
+                connectionIds.U(((LongHeaderPacket)retry).v());
                 // Only the first Retry, while state is 1, is honoured; later ones are reported and
                 // dropped.
                 if (!(state == 1))
@@ -613,8 +613,8 @@ namespace CloudStorage
                     return;
                 }
 
-                byte[] retryToken = retry.U();
-                byte[] integrityTag = retry.M();
+                byte[] retryToken = retry.C();
+                byte[] integrityTag = retry.v();
                 byte[] originalConnectionId = connectionIds.H();
                 byte[] expectedTag = this.tls.U(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
@@ -626,12 +626,12 @@ namespace CloudStorage
                 }
 
                 // After a valid Retry, the new destination id is used and the Initial is resent.
-                destinationConnectionId = retry.Y();
+                version = retry.l();
                 state = 2;
                 SendHandshakeData(null);
                 return;
             }
-            else if (packet is HandshakePacket2)
+            else if (packet is HandshakePacket)
             {
                 if (handshakeKeyDiscarded)
                 {
@@ -641,17 +641,17 @@ namespace CloudStorage
 
                 state = 3;
             }
-            else if (packet is VersionNegotiationPacket2)
+            else if (packet is VersionNegotiationPacket)
             {
                 RaiseError(0, "Version negotiate is not supported, drop the connect");
                 throw new ServiceException(1999, "Unsupported QUIC version");
             }
 
-            ObjectList frames = packet.x();
+            ObjectList2 frames = packet.x();
             for (int index = 0; index < frames.Count; index++)
             {
-                QuicFrame frame = (QuicFrame)frames[index];
-                int frameType = frame.v();
+                Frame2 frame = (Frame2)frames[index];
+                int frameType = frame.GetFrameType();
                 switch (frameType)
                 {
                     case 0:
@@ -661,22 +661,22 @@ namespace CloudStorage
                     case 2:
                         // An ACK carried in a Handshake-level packet (level 1) marks the handshake
                         // as acknowledged, which IsReadyForData checks.
-                        if (packet.PV() == 1)
+                        if (packet.uh() == 1)
                         {
                             handshakeAcked = true;
                         }
 
-                        ackTracker.g(packet.PV(), (AckFrame)frame, ArrayUtil.p());
+                        ackTracker.g(packet.uh(), (AckFrame2)frame, ArrayUtil.p());
                         break;
                     case 3:
                         RaiseError(1999, "Receive unsupported frame: ACK_ECN");
                         break;
                     case 4:
-                        ResetStreamFrame resetFrame = (ResetStreamFrame)frame;
-                        QuicStream2 resetStream = streams.Y(resetFrame.U);
+                        ResetStreamFrame2 resetFrame = (ResetStreamFrame2)frame;
+                        QuicStream2 resetStream = streams.Y(resetFrame.StreamId);
                         if (resetStream == null)
                         {
-                            RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.U);
+                            RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.StreamId);
                         }
                         else
                         {
@@ -685,12 +685,12 @@ namespace CloudStorage
 
                         break;
                     case 5:
-                        StopSendingFrame stopFrame = (StopSendingFrame)frame;
-                        ObjectList ackedPackets = ackTracker.b(stopFrame.U);
-                        QuicStream2 stoppedStream = streams.Y(stopFrame.U);
+                        StopSendingFrame2 stopFrame = (StopSendingFrame2)frame;
+                        ObjectList2 ackedPackets = ackTracker.b(stopFrame.StreamId);
+                        QuicStream2 stoppedStream = streams.Y(stopFrame.StreamId);
                         if (stoppedStream == null)
                         {
-                            RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.U);
+                            RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.StreamId);
                         }
                         else
                         {
@@ -702,7 +702,7 @@ namespace CloudStorage
                                 QuicStream2 queuedStream = (QuicStream2)streamsToSend[k];
                                 if (queuedStream.S() == stoppedStream.S())
                                 {
-                                    streamsToSend.J(k);
+                                    streamsToSend.a(k);
                                     break;
                                 }
                             }
@@ -710,13 +710,13 @@ namespace CloudStorage
 
                         break;
                     case 6:
-                        CryptoFrame cryptoFrame = (CryptoFrame)frame;
-                        if (packet is InitialPacket2 || packet is HandshakePacket2)
+                        CryptoFrame2 cryptoFrame = (CryptoFrame2)frame;
+                        if (packet is InitialPacket || packet is HandshakePacket)
                         {
-                            CryptoStream reassembler = (packet is InitialPacket2 ? initialCrypto : handshakeCrypto);
+                            CryptoStream reassembler = (packet is InitialPacket ? initialCrypto : handshakeCrypto);
                             // Crypto reassembly returns -1 for a duplicate and 1 for a gap.
                             // Otherwise contiguous bytes are handed to TLS.
-                            int result = reassembler.H(cryptoFrame.C, cryptoFrame.qrr);
+                            int result = reassembler.H(cryptoFrame.Offset, cryptoFrame.Data);
                             if (result == -1)
                             {
                                 LogVerbose("Duplicated Crypto frame: " + cryptoFrame);
@@ -731,16 +731,16 @@ namespace CloudStorage
                                 this.tls.M(cryptoData);
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
-                                if (packet is InitialPacket2 && initialCrypto.U() == cryptoData.Length)
+                                if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
                                     OnKeyAvailable(1);
                                 // Peer transport parameters are applied after Handshake crypto
                                 // data reaches TLS.
-                                if (packet is HandshakePacket2)
+                                if (packet is HandshakePacket)
                                     this.ApplyPeerParams();
                             }
                         }
 
-                        if (packet is ZeroRttPacket2)
+                        if (packet is ZeroRttPacket)
                             FireError(1001, "Ignore CRYPTO frame in the 0RTT packet.");
                         break;
                     case 7:
@@ -762,84 +762,84 @@ namespace CloudStorage
                     case 13:
                     case 14:
                     case 15:
-                        StreamFrame streamFrame = (StreamFrame)frame;
-                        QuicStream2 dataStream = streams.Y(streamFrame.qrs);
+                        StreamFrame2 streamFrame = (StreamFrame2)frame;
+                        QuicStream2 dataStream = streams.Y(streamFrame.StreamId);
                         if (dataStream == null)
                         {
                             // STREAM frames for a stream that already existed and was closed end
                             // processing of this whole packet. The remaining frames and the
                             // loss-detector update are skipped.
-                            if (streams.b(streamFrame.qrs))
+                            if (streams.b(streamFrame.StreamId))
                             {
-                                LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.qrs + ", ignore it");
+                                LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
                                 return;
                             }
 
-                            LogVerbose("Open stream: " + streamFrame.qrs);
-                            dataStream = streams.U(streamFrame.qrs);
+                            LogVerbose("Open stream: " + streamFrame.StreamId);
+                            dataStream = streams.U(streamFrame.StreamId);
                             if (dataStream == null)
                             {
-                                LogVerbose("Cannot create the stream for '" + streamFrame.qrs + "'");
+                                LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
                                 break;
                             }
                         }
 
                         // OnStreamReceived fires for frames without an offset flag or with offset
                         // 0, meaning the first data of a stream.
-                        if (!streamFrame.v() || streamFrame.qrt == 0)
+                        if (!streamFrame.GetFrameType() || streamFrame.StreamOffset == 0)
                         {
-                            OnStreamReceived(streamFrame.qrs);
+                            OnStreamReceived(streamFrame.StreamId);
                         }
 
-                        if (streamFrame.qru.Length != 0)
+                        if (streamFrame.Data.Length != 0)
                         {
                             byte[] received = dataStream.C(streamFrame);
                             if (received != null)
                             {
-                                this.OnStreamData(streamFrame.qrs, received, 0, received.Length);
+                                this.OnStreamData(streamFrame.StreamId, received, 0, received.Length);
                             }
 
                             // Received bytes are credited to the stream's flow control after
                             // delivery.
-                            dataStream.q().NE(streamFrame.qru.Length);
+                            dataStream.q().NE(streamFrame.Data.Length);
                         }
 
-                        if (streamFrame.M())
+                        if (streamFrame.IsFinished())
                         {
                             // A FIN closes the stream only when its state is 3; the stream is then
                             // dropped from the table.
                             if (dataStream.K() == 3)
                             {
-                                this.OnStreamFinished(streamFrame.qrs);
-                                streams.M(streamFrame.qrs);
+                                this.OnStreamFinished(streamFrame.StreamId);
+                                streams.M(streamFrame.StreamId);
                             }
                         }
 
                         break;
                     case 16:
-                        MaxDataFrame maxDataFrame = (MaxDataFrame)frame;
-                        flowControl.l(maxDataFrame.C);
+                        MaxDataFrame2 maxDataFrame = (MaxDataFrame2)frame;
+                        flowControl.l(maxDataFrame.MaxData);
                         break;
                     case 17:
-                        MaxStreamDataFrame maxStreamDataFrame = (MaxStreamDataFrame)frame;
-                        QuicStream2 limitedStream = streams.Y(maxStreamDataFrame.g);
+                        MaxStreamDataFrame2 maxStreamDataFrame = (MaxStreamDataFrame2)frame;
+                        QuicStream2 limitedStream = streams.Y(maxStreamDataFrame.StreamId);
                         if (limitedStream == null)
                         {
-                            RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.g);
+                            RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.StreamId);
                         }
                         else
                         {
-                            limitedStream.q().l(maxStreamDataFrame.m);
+                            limitedStream.q().l(maxStreamDataFrame.MaxStreamData);
                         }
 
                         break;
                     case 18:
-                        MaxStreamsFrame maxBidiStreamsFrame = (MaxStreamsFrame)frame;
+                        MaxStreamsFrame2 maxBidiStreamsFrame = (MaxStreamsFrame2)frame;
                         // MAX_STREAMS can only raise a limit; a value that is not larger is
                         // ignored.
-                        if (maxBidiStreamsFrame.j > streams.x())
+                        if (maxBidiStreamsFrame.MaxStreams > streams.x())
                         {
-                            streams.S(maxBidiStreamsFrame.j);
+                            streams.S(maxBidiStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -848,10 +848,10 @@ namespace CloudStorage
 
                         break;
                     case 19:
-                        MaxStreamsFrame maxUniStreamsFrame = (MaxStreamsFrame)frame;
-                        if (maxUniStreamsFrame.j > streams.W())
+                        MaxStreamsFrame2 maxUniStreamsFrame = (MaxStreamsFrame2)frame;
+                        if (maxUniStreamsFrame.MaxStreams > streams.W())
                         {
-                            streams.g(maxUniStreamsFrame.j);
+                            streams.g(maxUniStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -871,19 +871,19 @@ namespace CloudStorage
 
                         break;
                     case 21:
-                        StreamDataBlockedFrame blockedFrame = (StreamDataBlockedFrame)frame;
-                        QuicStream2 blockedStream = streams.Y(blockedFrame.x);
+                        StreamDataBlockedFrame2 blockedFrame = (StreamDataBlockedFrame2)frame;
+                        QuicStream2 blockedStream = streams.Y(blockedFrame.StreamId);
                         if (blockedStream == null)
                         {
-                            RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.x);
+                            RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.StreamId);
                         }
                         else if (blockedStream.q().C())
                         {
-                            QueueFlowControlUpdate(true, blockedFrame.x);
+                            QueueFlowControlUpdate(true, blockedFrame.StreamId);
                         }
                         else
                         {
-                            LogVerbose("Received a STREAM_DATA_BLOCKED frame for stream: " + blockedFrame.x + ", but the receive window is large enough, ignore it");
+                            LogVerbose("Received a STREAM_DATA_BLOCKED frame for stream: " + blockedFrame.StreamId + ", but the receive window is large enough, ignore it");
                         }
 
                         break;
@@ -894,8 +894,8 @@ namespace CloudStorage
                         FireError(1999, "Received STREAMS_BLOCKED frame");
                         break;
                     case 24:
-                        NewConnectionIdFrame newIdFrame = (NewConnectionIdFrame)frame;
-                        connectionIds.g(newIdFrame.W, newIdFrame.K);
+                        NewConnectionIdFrame2 newIdFrame = (NewConnectionIdFrame2)frame;
+                        connectionIds.g(newIdFrame.ConnectionId, newIdFrame.SequenceNumber);
                         break;
                     case 25:
                         RaiseError(1999, "Receive unsupported frame: RETIRE_CONN_ID");
@@ -908,7 +908,7 @@ namespace CloudStorage
                         break;
                     case 28:
                     case 29:
-                        ConnectionCloseFrame closeFrame = (ConnectionCloseFrame)frame;
+                        ConnectionError closeFrame = (ConnectionError)frame;
                         this.CloseConnection(false, closeFrame);
                         break;
                     case 30:
@@ -1108,15 +1108,15 @@ namespace CloudStorage
         }
         private bool SendPendingAck()
         {
-            AckFrame ack = null;
-            QuicPacket2 packet;
+            AckFrame2 ack = null;
+            QuicPacket packet;
             for (int index = pendingFrames.Count - 1; !(index < 0); index--)
             {
-                QuicFrame frame = (QuicFrame)pendingFrames[index];
-                if (frame is AckFrame)
+                Frame2 frame = (Frame2)pendingFrames[index];
+                if (frame is AckFrame2)
                 {
-                    ack = (AckFrame)frame;
-                    pendingFrames.J(index);
+                    ack = (AckFrame2)frame;
+                    pendingFrames.a(index);
                     break;
                 }
             }
@@ -1130,7 +1130,7 @@ namespace CloudStorage
         private bool SendHandshakeLevelPacket(int level, bool force)
         {
             int index = FindPacketIndex(pendingPackets, level);
-            QuicPacket2 packet;
+            QuicPacket packet;
             if (index < 0)
             {
                 if (!force)
@@ -1138,17 +1138,17 @@ namespace CloudStorage
                 // On a forced send with nothing queued, the oldest unacked packet at this level is
                 // rebuilt with its first ACK from the end removed and a new packet number. Only
                 // when no such packet exists does SendForLevel fall back to a probe.
-                SentPacket unacked = ackTracker.Y(level);
+                SentPacketInfo unacked = ackTracker.Y(level);
                 if (unacked == null)
                     return false;
                 index = pendingPackets.Count;
-                ObjectList frames = unacked.p().x();
-                QuicPacket2 resent;
+                ObjectList2 frames = unacked.v().x();
+                QuicPacket resent;
                 for (int k = frames.Count - 1; !(k < 0); k--)
                 {
-                    if (frames[k] is AckFrame)
+                    if (frames[k] is AckFrame2)
                     {
-                        frames.J(k);
+                        frames.a(k);
                         break;
                     }
                 }
@@ -1159,33 +1159,33 @@ namespace CloudStorage
                     resent = this.BuildInitialPacket(frames);
                 if (IsLossLogEnabled())
                 {
-                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.p());
+                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.v());
                 }
 
                 pendingPackets.Add(resent);
             }
 
-            packet = (QuicPacket2)pendingPackets[index];
-            pendingPackets.J(index);
+            packet = (QuicPacket)pendingPackets[index];
+            pendingPackets.a(index);
             SendPacket(packet);
             return true;
         }
         private bool SendAppPacket()
         {
-            OneRttPacket2 packet = BuildNextAppPacket();
+            OneRttPacket packet = BuildNextAppPacket();
             if (packet == null)
                 return false;
-            SendPacket((QuicPacket2)packet);
+            SendPacket((QuicPacket)packet);
             return true;
         }
-        private OneRttPacket2 BuildNextAppPacket()
+        private OneRttPacket BuildNextAppPacket()
         {
             // 1200 bytes is the packet budget; the congestion window only lowers it. With a window
             // of 800, maxSize becomes 800. A window of zero or less switches to ack-only mode,
             // which sends at most one ACK frame.
             int maxSize = 1200;
             int size = 0;
-            ObjectList frames = new ObjectList();
+            ObjectList2 frames = new ObjectList2();
             bool ackOnly = false;
             long window = congestion.C();
             if (window <= 0)
@@ -1201,13 +1201,13 @@ namespace CloudStorage
             // first. Removing by index while walking down keeps the remaining indices valid.
             for (int index = pendingFrames.Count - 1; !(index < 0); index--)
             {
-                QuicFrame frame = (QuicFrame)pendingFrames[index];
-                if (ackOnly && !(frame is AckFrame))
+                Frame2 frame = (Frame2)pendingFrames[index];
+                if (ackOnly && !(frame is AckFrame2))
                 {
                     continue;
                 }
 
-                int frameSize = frame.e();
+                int frameSize = frame.GetEncodedLength();
                 if (size + frameSize > maxSize)
                 {
                     break;
@@ -1215,7 +1215,7 @@ namespace CloudStorage
 
                 frames.Add(frame);
                 size = size + frameSize;
-                pendingFrames.J(index);
+                pendingFrames.a(index);
                 if (ackOnly)
                 {
                     break;
@@ -1261,22 +1261,22 @@ namespace CloudStorage
                     // The stream is removed before its frame is built. It is added back at the
                     // tail only if it still has data or close frames left, which rotates streams
                     // round-robin.
-                    streamsToSend.J(streamIndex);
+                    streamsToSend.a(streamIndex);
                     int available = maxSize - size;
-                    StreamFrame streamFrame = stream.x(available);
+                    StreamFrame2 streamFrame = stream.x(available);
                     if (streamFrame != null)
                     {
                         frames.Add(streamFrame);
-                        size = size + ((QuicFrame)streamFrame).e();
+                        size = size + ((Frame2)streamFrame).GetEncodedLength();
                     }
                     else if (stream.v())
                     {
-                        ObjectList closeFrames = stream.C();
+                        ObjectList2 closeFrames = stream.C();
                         for (int k = 0; k < closeFrames.Count; k++)
                         {
-                            QuicFrame closeFrame = (QuicFrame)closeFrames[k];
+                            Frame2 closeFrame = (Frame2)closeFrames[k];
                             frames.Add(closeFrame);
-                            size = size + closeFrame.e();
+                            size = size + closeFrame.GetEncodedLength();
                         }
 
                         this.OnStreamFinished(stream.S());
@@ -1303,23 +1303,23 @@ namespace CloudStorage
         }
         private void SendProbe(int level)
         {
-            ObjectList frames = new ObjectList();
-            frames.Add(new PingFrame2());
-            QuicPacket2 packet = null;
+            ObjectList2 frames = new ObjectList2();
+            frames.Add(new PingFrame3());
+            QuicPacket packet = null;
             switch (level)
             {
                 case 0:
                     // An Initial probe is a PING plus 1199 bytes of padding, which makes it a full
                     // 1200-byte datagram. Handshake and app probes only need 3 bytes of padding.
-                    frames.Add(new PaddingFrame(1199));
+                    frames.Add(new PaddingFrame2(1199));
                     packet = this.BuildInitialPacket(frames);
                     break;
                 case 1:
-                    frames.Add(new PaddingFrame(3));
+                    frames.Add(new PaddingFrame2(3));
                     packet = BuildHandshakePacket(frames);
                     break;
                 case 2:
-                    frames.Add(new PaddingFrame(3));
+                    frames.Add(new PaddingFrame2(3));
                     packet = BuildAppPacket(frames);
                     break;
             }
@@ -1330,7 +1330,7 @@ namespace CloudStorage
         {
             if (flowControl.a())
             {
-                EnqueueFrame(new DataBlockedFrame(flowControl.K()));
+                EnqueueFrame(new DataBlockedFrame2(flowControl.K()));
             }
 
             for (int index = 0; index < streamsToSend.Count; index++)
@@ -1338,22 +1338,22 @@ namespace CloudStorage
                 QuicStream2 stream = (QuicStream2)streamsToSend[index];
                 if (stream.q().a())
                 {
-                    EnqueueFrame(new StreamDataBlockedFrame(stream.S(), stream.q().K()));
+                    EnqueueFrame(new StreamDataBlockedFrame2(stream.S(), stream.q().K()));
                 }
             }
         }
         private void QueueAcks()
         {
-            AckFrame appAck;
+            AckFrame2 appAck;
             if (!this.handshakeDone)
             {
-                AckFrame initialAck = lossDetector.C(0, true);
+                AckFrame2 initialAck = lossDetector.C(0, true);
                 if (initialAck != null)
                 {
                     pendingPackets.Add(BuildPaddedInitialPacket(initialAck));
                 }
 
-                AckFrame handshakeAck = lossDetector.C(1, true);
+                AckFrame2 handshakeAck = lossDetector.C(1, true);
                 if (handshakeAck != null)
                 {
                     pendingPackets.Add(this.BuildSingleFrameHandshakePacket(handshakeAck));
@@ -1374,18 +1374,18 @@ namespace CloudStorage
         }
         public void SendHandshakeData(byte[] data)
         {
-            QuicPacket2 packet = null;
+            QuicPacket packet = null;
             switch (state)
             {
                 case 1:
                 case 2:
-                    ObjectList initialFrames = new ObjectList();
+                    ObjectList2 initialFrames = new ObjectList2();
                     localParams.hos = connectionIds.x();
                     LogVerbose("Transport Parameter: " + localParams);
                     byte[] clientHello = this.tls.a(localParams);
-                    CryptoFrame helloFrame = new CryptoFrame(0, clientHello);
+                    CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
                     initialFrames.Add(helloFrame);
-                    AckFrame initialAck = lossDetector.C(0, true);
+                    AckFrame2 initialAck = lossDetector.C(0, true);
                     if (initialAck != null)
                     {
                         initialFrames.Add(initialAck);
@@ -1393,18 +1393,18 @@ namespace CloudStorage
 
                     // Pads the client Initial to 1200 bytes: hello + ack + padding = 1200. A hello
                     // over 1200 bytes (minus any ack) would give a negative padding length.
-                    initialFrames.Add(new PaddingFrame(1200 - clientHello.Length - (initialAck == null ? 0 : initialAck.e())));
-                    InitialPacket2 initialPacket = this.BuildInitialPacket(initialFrames);
+                    initialFrames.Add(new PaddingFrame2(1200 - clientHello.Length - (initialAck == null ? 0 : initialAck.GetEncodedLength())));
+                    InitialPacket initialPacket = this.BuildInitialPacket(initialFrames);
                     // The encoded Initial packet is passed back into the TLS session before it is
                     // queued, so this ordering must stay ahead of sending.
-                    this.tls.e(initialPacket.v());
+                    this.tls.e(initialPacket.e());
                     pendingPackets.Add(initialPacket);
                     return;
                 case 3:
-                    ObjectList handshakeFrames = new ObjectList();
-                    CryptoFrame cryptoFrame = new CryptoFrame(0, data);
+                    ObjectList2 handshakeFrames = new ObjectList2();
+                    CryptoFrame2 cryptoFrame = new CryptoFrame2(0, data);
                     handshakeFrames.Add(cryptoFrame);
-                    AckFrame handshakeAck = lossDetector.C(1, true);
+                    AckFrame2 handshakeAck = lossDetector.C(1, true);
                     if (handshakeAck != null)
                     {
                         handshakeFrames.Add(handshakeAck);
@@ -1412,17 +1412,17 @@ namespace CloudStorage
 
                     // Pads the Handshake packet to 1200 bytes in the same way; data must not be
                     // null here.
-                    handshakeFrames.Add(new PaddingFrame(1200 - data.Length - (handshakeAck == null ? 0 : handshakeAck.e())));
-                    HandshakePacket2 handshakePacket = BuildHandshakePacket(handshakeFrames);
+                    handshakeFrames.Add(new PaddingFrame2(1200 - data.Length - (handshakeAck == null ? 0 : handshakeAck.GetEncodedLength())));
+                    HandshakePacket handshakePacket = BuildHandshakePacket(handshakeFrames);
                     pendingPackets.Add(handshakePacket);
                     if (this.IsServerRole())
                         DiscardKeys(0);
                     return;
                 case 4:
-                    OneRttPacket2 appPacket = new OneRttPacket2();
-                    appPacket.v(connectionIds.I());
+                    OneRttPacket appPacket = new OneRttPacket();
+                    appPacket.x(connectionIds.I());
                     appPacket.C(ackTracker.f++);
-                    appPacket.v(connectionIds.I());
+                    appPacket.x(connectionIds.I());
                     packet = appPacket;
                     break;
                 default:
@@ -1431,12 +1431,12 @@ namespace CloudStorage
 
             SendPacket(packet);
         }
-        private void SendPacket(QuicPacket2 packet)
+        private void SendPacket(QuicPacket packet)
         {
             try
             {
-                sendBuffer.VQ();
-                packet.yR(sendBuffer, this.tls);
+                sendBuffer.ResetBuffer();
+                packet.Ad(sendBuffer, this.tls);
                 ackTracker.U(packet);
                 if (!(VX() < 2))
                 {
@@ -1445,7 +1445,7 @@ namespace CloudStorage
 
                 if (transport != null)
                 {
-                    byte[] bytes = sendBuffer.K();
+                    byte[] bytes = sendBuffer.l();
                     transport.U(bytes, this.jC(), jQ());
                 }
                 else
@@ -1461,7 +1461,7 @@ namespace CloudStorage
                                 this.Ok();
                             }
 
-                            J(sendBuffer.H(), 0, sendBuffer.S());
+                            J(sendBuffer.I(), 0, sendBuffer.v());
                             break;
                         }
                         catch (ServiceException error)
@@ -1480,7 +1480,7 @@ namespace CloudStorage
 
                 // The first ack-eliciting send after a receive also refreshes the activity time.
                 // lastSendTick is then cleared so later sends do not.
-                if (lastSendTick > 0 && packet.l())
+                if (lastSendTick > 0 && packet.b())
                 {
                     this.lastActivityTick = ArrayUtil.p();
                     lastSendTick = 0;
@@ -1492,31 +1492,31 @@ namespace CloudStorage
                 FireError(508, "Failed to send packet.");
             }
         }
-        private int FindPacketIndex(ObjectList packets, int level)
+        private int FindPacketIndex(ObjectList2 packets, int level)
         {
             if (packets == null || packets.Count == 0)
                 return -1;
             int index = 0;
             while (index < packets.Count)
             {
-                QuicPacket2 packet = (QuicPacket2)packets[index];
+                QuicPacket packet = (QuicPacket)packets[index];
                 if (level == 0)
                 {
-                    if (packet is InitialPacket2)
+                    if (packet is InitialPacket)
                     {
                         break;
                     }
                 }
                 else if (level == 1)
                 {
-                    if (packet is HandshakePacket2)
+                    if (packet is HandshakePacket)
                     {
                         break;
                     }
                 }
                 else if (level == 2)
                 {
-                    if (packet is OneRttPacket2)
+                    if (packet is OneRttPacket)
                     {
                         break;
                     }
@@ -1531,73 +1531,73 @@ namespace CloudStorage
 
             return index >= packets.Count ? -1 : index;
         }
-        private InitialPacket2 BuildPaddedInitialPacket(QuicFrame frame)
+        private InitialPacket BuildPaddedInitialPacket(Frame2 frame)
         {
-            ObjectList frames = new ObjectList();
+            ObjectList2 frames = new ObjectList2();
             frames.Add(frame);
-            frames.Add(new PaddingFrame(1200 - frame.e()));
+            frames.Add(new PaddingFrame2(1200 - frame.GetEncodedLength()));
             return this.BuildInitialPacket(frames);
         }
-        private InitialPacket2 BuildInitialPacket(ObjectList frames)
+        private InitialPacket BuildInitialPacket(ObjectList2 frames)
         {
-            InitialPacket2 packet = new InitialPacket2();
+            InitialPacket packet = new InitialPacket();
             packet.J(initialPacketNumber);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
-            packet.C(ackTracker.qqd++);
-            packet.n(destinationConnectionId);
+            ((QuicPacket)packet).C(ackTracker.qqd++);
+            packet.C(version);
             for (int index = 0; index < frames.Count; index++)
             {
-                QuicFrame frame = (QuicFrame)frames[index];
+                Frame2 frame = (Frame2)frames[index];
                 packet.l(frame);
             }
 
             return packet;
         }
-        private HandshakePacket2 BuildSingleFrameHandshakePacket(QuicFrame frame)
+        private HandshakePacket BuildSingleFrameHandshakePacket(Frame2 frame)
         {
-            ObjectList frames = new ObjectList();
+            ObjectList2 frames = new ObjectList2();
             frames.Add(frame);
             return BuildHandshakePacket(frames);
         }
-        private HandshakePacket2 BuildHandshakePacket(ObjectList frames)
+        private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
         {
-            HandshakePacket2 packet = new HandshakePacket2();
+            HandshakePacket packet = new HandshakePacket();
             packet.J(initialPacketNumber);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
-            packet.C(ackTracker.p++);
+            ((QuicPacket)packet).C(ackTracker.p++);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
             for (int index = 0; index < frames.Count; index++)
             {
-                QuicFrame frame = (QuicFrame)frames[index];
+                Frame2 frame = (Frame2)frames[index];
                 packet.l(frame);
             }
 
             return packet;
         }
-        private OneRttPacket2 BuildSingleFrameAppPacket(QuicFrame frame)
+        private OneRttPacket BuildSingleFrameAppPacket(Frame2 frame)
         {
-            ObjectList frames = new ObjectList();
+            ObjectList2 frames = new ObjectList2();
             frames.Add(frame);
             return BuildAppPacket(frames);
         }
-        private OneRttPacket2 BuildAppPacket(ObjectList frames)
+        private OneRttPacket BuildAppPacket(ObjectList2 frames)
         {
-            AckFrame ack = lossDetector.C(2, true);
+            AckFrame2 ack = lossDetector.C(2, true);
             if (ack != null)
             {
                 frames.Add(ack);
             }
 
-            OneRttPacket2 packet = new OneRttPacket2();
-            packet.v(connectionIds.I());
+            OneRttPacket packet = new OneRttPacket();
+            packet.x(connectionIds.I());
             packet.C(ackTracker.f++);
-            packet.v(connectionIds.I());
+            packet.x(connectionIds.I());
             for (int index = 0; index < frames.Count; index++)
             {
-                packet.l((QuicFrame)frames[index]);
+                packet.l((Frame2)frames[index]);
             }
 
             return packet;
@@ -1643,27 +1643,27 @@ namespace CloudStorage
             // credit, or 0 while sending is paused.
             return System.Math.Min(congestion.C(), flowControl.PG());
         }
-        public void OnPacketSent(SentPacket sentPacket)
+        public void OnPacketSent(SentPacketInfo sentPacket)
         {
-            congestion.g(sentPacket.qpv);
+            congestion.g(sentPacket.m);
         }
-        public void OnPacketsAcked(ObjectList ackedPackets)
+        public void OnPacketsAcked(ObjectList2 ackedPackets)
         {
             congestion.v(ackedPackets);
             for (int index = 0; index < ackedPackets.Count; index++)
             {
-                SentPacket sentPacket = (SentPacket)ackedPackets[index];
-                QuicPacket2 packet = sentPacket.p();
-                if (packet is OneRttPacket2)
+                SentPacketInfo sentPacket = (SentPacketInfo)ackedPackets[index];
+                QuicPacket packet = sentPacket.v();
+                if (packet is OneRttPacket)
                 {
-                    ObjectList frames = packet.x();
+                    ObjectList2 frames = packet.x();
                     for (int k = 0; k < frames.Count; k++)
                     {
-                        QuicFrame frame = (QuicFrame)frames[k];
-                        if (frame is StreamFrame)
+                        Frame2 frame = (Frame2)frames[k];
+                        if (frame is StreamFrame2)
                         {
-                            StreamFrame streamFrame = (StreamFrame)frame;
-                            QuicStream2 stream = streams.Y(streamFrame.qrs);
+                            StreamFrame2 streamFrame = (StreamFrame2)frame;
+                            QuicStream2 stream = streams.Y(streamFrame.StreamId);
                             if (stream != null)
                             {
                                 stream.W(streamFrame);
@@ -1673,47 +1673,47 @@ namespace CloudStorage
                                 LogVerbose("Discard Ack Frames: " + streamFrame);
                             }
                         }
-                        else if (frame is AckFrame)
+                        else if (frame is AckFrame2)
                         {
-                            lossDetector.p(packet.PV(), (AckFrame)frame);
+                            lossDetector.p(packet.uh(), (AckFrame2)frame);
                         }
                     }
                 }
             }
         }
-        public void OnPacketsLost(ObjectList lostPackets)
+        public void OnPacketsLost(ObjectList2 lostPackets)
         {
             congestion.W(lostPackets);
             for (int index = 0; index < lostPackets.Count; index++)
             {
-                SentPacket sentPacket = (SentPacket)lostPackets[index];
-                QuicPacket2 packet = sentPacket.p();
-                long oldPacketNumber = packet.p();
-                if (packet is InitialPacket2)
+                SentPacketInfo sentPacket = (SentPacketInfo)lostPackets[index];
+                QuicPacket packet = sentPacket.v();
+                long oldPacketNumber = packet.r();
+                if (packet is InitialPacket)
                 {
                     // Lost Initial and Handshake packets are requeued whole under a fresh packet
                     // number from their own space. Lost app packets are split up: stream data is
                     // rescheduled and every other frame is queued again.
                     packet.C(ackTracker.qqd++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.p() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
                 }
-                else if (packet is HandshakePacket2)
+                else if (packet is HandshakePacket)
                 {
                     packet.C(ackTracker.p++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.p() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
                 }
-                else if (packet is OneRttPacket2)
+                else if (packet is OneRttPacket)
                 {
-                    ObjectList frames = packet.x();
+                    ObjectList2 frames = packet.x();
                     for (int k = 0; k < frames.Count; k++)
                     {
-                        QuicFrame frame = (QuicFrame)frames[k];
-                        if (frame is StreamFrame)
+                        Frame2 frame = (Frame2)frames[k];
+                        if (frame is StreamFrame2)
                         {
-                            StreamFrame streamFrame = (StreamFrame)frame;
-                            QuicStream2 stream = streams.Y(streamFrame.qrs);
+                            StreamFrame2 streamFrame = (StreamFrame2)frame;
+                            QuicStream2 stream = streams.Y(streamFrame.StreamId);
                             // The stream is assumed to still exist; a lost frame for a removed
                             // stream would make stream null here.
                             stream.l(streamFrame);
@@ -1727,7 +1727,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    RaiseError(-1, "Unhandled loss packet for: " + packet.C());
+                    RaiseError(-1, "Unhandled loss packet for: " + packet.K());
                 }
             }
         }
@@ -1762,15 +1762,15 @@ namespace CloudStorage
         }
         public void DiscardKeys(int level)
         {
-            ObjectList discarded = ackTracker.M(level);
+            ObjectList2 discarded = ackTracker.M(level);
             congestion.q(discarded);
             // Dropping keys also drops queued packets of that level, walking backwards so removal
             // keeps indices valid.
             for (int index = pendingPackets.Count - 1; !(index < 0); index--)
             {
-                QuicPacket2 packet = (QuicPacket2)pendingPackets[index];
-                if (packet.PV() == level)
-                    pendingPackets.J(index);
+                QuicPacket packet = (QuicPacket)pendingPackets[index];
+                if (packet.uh() == level)
+                    pendingPackets.a(index);
             }
 
             if (level == 0)
@@ -1792,12 +1792,12 @@ namespace CloudStorage
         {
             if (!forStream)
             {
-                EnqueueFrame(new MaxDataFrame(flowControl.Pd()));
+                EnqueueFrame(new MaxDataFrame2(flowControl.Pd()));
             }
             else
             {
                 QuicStream2 stream = streams.Y(streamId);
-                EnqueueFrame(new MaxStreamDataFrame(streamId, stream.q().Pd()));
+                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.q().Pd()));
             }
         }
         public void ApplyPeerParams()
@@ -1838,7 +1838,7 @@ namespace CloudStorage
             handshakeCrypto.T();
             DiscardKeys(1);
         }
-        public void EnqueueFrame(QuicFrame frame)
+        public void EnqueueFrame(Frame2 frame)
         {
             pendingFrames.Add(frame);
         }
@@ -1927,15 +1927,15 @@ namespace CloudStorage
             handshakeDone = false;
             handshakeAcked = false;
             pendingStreamIds = new System.Collections.Hashtable();
-            streamsToSend = new ObjectList();
-            pendingFrames = new ObjectList();
-            pendingPackets = new ObjectList();
+            streamsToSend = new ObjectList2();
+            pendingFrames = new ObjectList2();
+            pendingPackets = new ObjectList2();
             initialKeyDiscarded = false;
             handshakeKeyDiscarded = false;
             idleTimeoutMs = -1;
             lastSendTick = -1;
             lastActivityTick = -1;
-            destinationConnectionId = StringUtil.pkc;
+            version = ConnectionBase3.awa;
             initialCrypto.T();
             handshakeCrypto.T();
             queuedHandshakePackets.Clear();
