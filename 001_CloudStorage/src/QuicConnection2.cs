@@ -8,7 +8,7 @@ namespace CloudStorage
     /// </summary>
     internal class QuicConnection2 : ConnectionBase2
     {
-        private mTO transport;
+        private ConnectionOptions transport;
         private long initialPacketNumber;
         private bool reservedFlag;
         internal TlsSession2 tls;
@@ -63,7 +63,7 @@ namespace CloudStorage
         private bool pendingFin;
         private bool sendingInline;
         private long pendingErrorCode;
-        public QuicConnection2(object owner, object context, mTO sharedTransport) : base(owner, context)
+        public QuicConnection2(object owner, object context, ConnectionOptions sharedTransport) : base(owner, context)
         {
             transport = null;
             initialPacketNumber = 1;
@@ -1446,7 +1446,7 @@ namespace CloudStorage
                 if (transport != null)
                 {
                     byte[] bytes = sendBuffer.l();
-                    transport.U(bytes, this.jC(), jQ());
+                    transport.x(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
                 }
                 else
                 {
