@@ -6,12 +6,12 @@ namespace CloudStorage
     /// state runs 0 (idle) → 1 (connecting) → 2 (after Retry) → 3 (handshake) → 4 (connected) → 5
     /// (closing) → 7 (closed).
     /// </summary>
-    internal class QuicConnection2 : ConnectionBase2
+    internal partial class QuicConnection2 : ConnectionBase2
     {
         private ConnectionOptions transport;
         private long initialPacketNumber;
         private bool reservedFlag;
-        internal TlsSession2 tls;
+        internal TlsSession tls;
         private TransportParameters localParams;
         private TransportParameters peerParams;
         private ConnectionIdSource connectionIds;
@@ -133,7 +133,7 @@ namespace CloudStorage
         }
         public void SetServerName(string serverName)
         {
-            this.tls.v(serverName);
+            this.tls.b(serverName);
         }
         public int GetMaxPacketSize()
         {
@@ -309,7 +309,7 @@ namespace CloudStorage
                 {
                     System.Collections.Hashtable sessionInfo = null;
                     if (this.tls != null)
-                        sessionInfo = this.tls.bb();
+                        sessionInfo = this.tls.e();
                     if (sessionInfo == null)
                         return "";
                     if (setting.l("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
@@ -349,14 +349,14 @@ namespace CloudStorage
                             // Packets whose keys are not ready yet are saved whole and replayed by
                             // OnKeyAvailable. The queued copy is the entire datagram, not just the
                             // remaining bytes.
-                            if (packetType == 224 && !this.tls.bH())
+                            if (packetType == 224 && !this.tls.J())
                             {
                                 queuedHandshakePackets.Add(ByteArrayHelper.b(datagram));
                                 LogDebug("Queueing handshake packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
 
-                            if (packetType == 64 && !this.tls.bC())
+                            if (packetType == 64 && !this.tls.S())
                             {
                                 queuedAppPackets.Add(ByteArrayHelper.b(datagram));
                                 LogDebug("Queueing app packet (" + datagram.Length + "bytes) for later decryption");
@@ -616,7 +616,7 @@ namespace CloudStorage
                 byte[] retryToken = retry.C();
                 byte[] integrityTag = retry.v();
                 byte[] originalConnectionId = connectionIds.H();
-                byte[] expectedTag = this.tls.U(originalConnectionId, retryToken);
+                byte[] expectedTag = this.tls.e(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
                 if (!ByteComparer.o(integrityTag, expectedTag))
@@ -728,7 +728,7 @@ namespace CloudStorage
                             else
                             {
                                 byte[] cryptoData = reassembler.b();
-                                this.tls.M(cryptoData);
+                                this.tls.H(cryptoData).GetAwaiter().GetResult();
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
                                 if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
@@ -1382,7 +1382,7 @@ namespace CloudStorage
                     ObjectList2 initialFrames = new ObjectList2();
                     localParams.hos = connectionIds.x();
                     LogVerbose("Transport Parameter: " + localParams);
-                    byte[] clientHello = this.tls.a(localParams);
+                    byte[] clientHello = this.tls.C(localParams).GetAwaiter().GetResult();
                     CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
                     initialFrames.Add(helloFrame);
                     AckFrame2 initialAck = lossDetector.C(0, true);
@@ -1397,7 +1397,7 @@ namespace CloudStorage
                     InitialPacket initialPacket = this.BuildInitialPacket(initialFrames);
                     // The encoded Initial packet is passed back into the TLS session before it is
                     // queued, so this ordering must stay ahead of sending.
-                    this.tls.e(initialPacket.e());
+                    this.tls.n(initialPacket.e());
                     pendingPackets.Add(initialPacket);
                     return;
                 case 3:
@@ -1619,7 +1619,7 @@ namespace CloudStorage
         {
             return sendEnabled;
         }
-        public TlsSession2 GetTlsSession()
+        public TlsSession GetTlsSession()
         {
             return this.tls;
         }
@@ -1802,7 +1802,7 @@ namespace CloudStorage
         }
         public void ApplyPeerParams()
         {
-            peerParams = this.tls.bn();
+            peerParams = this.tls.H();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
             flowControl.l(peerParams.f);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
@@ -1908,11 +1908,11 @@ namespace CloudStorage
         {
             if (tls == null)
             {
-                tls = new TlsSession2(this);
+                tls = new TlsSession(this);
             }
             else
             {
-                tls.bD();
+                tls.VD();
             }
 
             peerParams = null;

@@ -21,7 +21,7 @@ namespace CloudStorage {
 		private static readonly byte[] RetryKey = StringUtil2.Vx("be0c690b9f66575a1d766b54e368c84e");
 		private static readonly byte[] RetryNonce = StringUtil2.Vx("461599d35d632bf2239825bb");
 
-		private readonly QuicConnection connection;
+		private readonly IQuicConnection connection;
 		/// <summary>The ALPN protocol offered ("h3" for HTTP/3).</summary>
 		public string Alpn = "h3";
 		/// <summary>The length of this side's connection ids (ConnectionIdSource).</summary>
@@ -45,7 +45,7 @@ namespace CloudStorage {
 		/// <summary>The host name the handshake is for (SNI, certificate name check).</summary>
 		private string serverName = "";
 
-		public TlsSession(QuicConnection connection) {
+		public TlsSession(IQuicConnection connection) {
 			this.connection = connection;
 			VD();
 		}
