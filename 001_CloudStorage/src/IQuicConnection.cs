@@ -2,8 +2,8 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// What a QUIC connection's TLS 1.3 session (TlsSession) calls on its connection. The async QuicConnection and
-	/// the sync QuicConnection2 both give it, so the two share one TLS session and its packet protection.
+	/// What a QUIC connection's TLS 1.3 session (TlsSession), streams, flow control, ack and loss tracking call on
+	/// their connection. The async QuicConnection and the sync QuicConnection2 both give it, so the two share them.
 	/// </summary>
 	internal interface IQuicConnection {
 		void LogDebug(string message);
@@ -20,10 +20,38 @@ namespace CloudStorage {
 		/// <summary>The server certificate, for the SSLServerAuthentication event; accept[0] may be changed.</summary>
 		void OnHandshakeData(byte[] data, string label, string name, string value, bool[] accept);
 		void OnMessage(string message);
+
+		bool ShouldLogCongestion();
+		bool ShouldLogFlowControl();
+		bool ShouldLogRtt();
+		bool ShouldLogLoss();
+		bool ShouldLogReceived();
+		bool IsClient();
+		int GetLocalStreamLimit();
+		long GetMaxWindow();
+		bool IsAppDataReady();
+		bool IsOneRttKeyReady();
+		TlsSession GetTls();
+		RttEstimator GetRttEstimator();
+		ConnectionFlowController GetFlowController();
+		TransportParameters GetPeerParameters();
+		/// <summary>A packet was sent (its bytes go in flight).</summary>
+		void OnPacketAcked(SentPacketInfo info);
+		/// <summary>A packet leaves loss tracking without an ack (its bytes leave the flight).</summary>
+		void OnPacketRemoved(SentPacketInfo info);
+		void ProcessAckedPackets(ObjectList2 ackedPackets);
+		void ProcessLostPackets(ObjectList2 lostPackets);
+		/// <summary>Asks the sender for a send in a packet number space (a PTO probe when isPto).</summary>
+		void SetPtoState(int space, bool isPto);
+		/// <summary>Queues a MAX_DATA (forStream false) or MAX_STREAM_DATA frame.</summary>
+		void QueueFlowBlocked(bool forStream, long streamId);
+		void OnStreamCreated(long streamId);
 	}
 
 	internal partial class QuicConnection : IQuicConnection {
 		string IQuicConnection.GetRemoteHostName() { return GetRemoteHostName(); }
 		string IQuicConnection.GetRemoteHost() { return GetRemoteHost(); }
+		bool IQuicConnection.IsClient() { return IsClient(); }
+		void IQuicConnection.OnPacketRemoved(SentPacketInfo info) { OnPacketRemoved(info); }
 	}
 }

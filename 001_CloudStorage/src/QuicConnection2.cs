@@ -15,12 +15,12 @@ namespace CloudStorage
         private TransportParameters localParams;
         private TransportParameters peerParams;
         private ConnectionIdSource connectionIds;
-        private StreamTable streams;
-        private AckTracker ackTracker;
-        private LossDetector2 lossDetector;
+        private StreamManager streams;
+        private SendManager ackTracker;
+        private ReceiveManager lossDetector;
         private RttEstimator rtt;
-        private CongestionController congestion;
-        private FlowController flowControl;
+        private LossDetector congestion;
+        private ConnectionFlowController flowControl;
         private bool isClosing;
         private int state;
         private System.Threading.Thread senderThread;
@@ -125,7 +125,7 @@ namespace CloudStorage
         }
         public ObjectList2 GetStreams()
         {
-            return streams.C();
+            return streams.M();
         }
         public bool IsConnected()
         {
@@ -162,22 +162,22 @@ namespace CloudStorage
         }
         public long OpenBidirectionalStream()
         {
-            QuicStream2 stream;
-            stream = streams.p(useBidirectionalStream, this.IsServerRole());
+            QuicStream stream;
+            stream = streams.C(useBidirectionalStream, this.IsServerRole());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.S();
+            return stream.W();
         }
         public long OpenUnidirectionalStream()
         {
-            QuicStream2 stream = streams.p(false, this.IsServerRole());
+            QuicStream stream = streams.C(false, this.IsServerRole());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.S();
+            return stream.W();
         }
         public void SendOnStream(long streamId, byte[] data, int offset, int length)
         {
@@ -424,7 +424,7 @@ namespace CloudStorage
                     case 2:
                         if (!this.IsConnected())
                             throw new ServiceException(1006, "Action impossible while not connected.");
-                        QuicStream2 sendStream = streams.Y(this.pendingStreamId);
+                        QuicStream sendStream = streams.q(this.pendingStreamId);
                         if (sendStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // Non-blocking writes are used for inline sends or when no timeout is
@@ -442,20 +442,20 @@ namespace CloudStorage
                         break;
                     case 4:
                         LogInfo("Close stream: " + this.pendingStreamId + ", Error: " + this.pendingErrorCode);
-                        QuicStream2 closingStream = streams.Y(this.pendingStreamId);
+                        QuicStream closingStream = streams.q(this.pendingStreamId);
                         if (closingStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // When the stream is still open, a reset is sent and the call waits until
                         // the stream leaves the table. It is then removed here either way.
-                        if (closingStream.Z())
+                        if (closingStream.GY())
                         {
-                            closingStream.b(pendingErrorCode);
+                            closingStream.C(pendingErrorCode);
                             ScheduleStream(closingStream);
-                            while (streams.Y(closingStream.S()) != null)
+                            while (streams.q(closingStream.W()) != null)
                                 this.Ok();
                         }
 
-                        streams.M(closingStream.S());
+                        streams.I(closingStream.W());
                         break;
                     case 1:
                         LogInfo("Start to disconnect from the remote server");
@@ -466,17 +466,17 @@ namespace CloudStorage
                 }
             }
         }
-        private void WriteStreamBlocking(QuicStream2 stream, byte[] data, int offset, int length, bool fin)
+        private void WriteStreamBlocking(QuicStream stream, byte[] data, int offset, int length, bool fin)
         {
             int written = 0;
             while (true)
             {
-                if (written < length && !stream.v())
+                if (written < length && !stream.F())
                 {
                     try
                     {
                         ScheduleStream(stream);
-                        stream.U(data, offset + written, length - written, fin);
+                        stream.C(data, offset + written, length - written, fin);
                     }
                     catch (ServiceException error)
                     {
@@ -487,7 +487,7 @@ namespace CloudStorage
                             throw error;
                         }
 
-                        while (!stream.g())
+                        while (!stream.Z())
                             this.Ok();
                     }
 
@@ -495,7 +495,7 @@ namespace CloudStorage
                     // advances by partial writes.
                     written = written + stream.r();
                 }
-                else if (stream.pJ())
+                else if (stream.GT())
                 {
                     this.Ok();
                 }
@@ -505,10 +505,10 @@ namespace CloudStorage
                 }
             }
         }
-        private void WriteStream(QuicStream2 stream, byte[] data, int offset, int length, bool fin)
+        private void WriteStream(QuicStream stream, byte[] data, int offset, int length, bool fin)
         {
             ScheduleStream(stream);
-            stream.U(data, offset, length, fin);
+            stream.C(data, offset, length, fin);
         }
         private void NotifyFailure(string message)
         {
@@ -553,7 +553,7 @@ namespace CloudStorage
                 // reached.
                 try
                 {
-                    streams.p();
+                    streams.x();
                 }
                 catch (System.Exception)
                 {
@@ -602,7 +602,7 @@ namespace CloudStorage
             {
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
-                ackTracker = new AckTracker(this);
+                ackTracker = new SendManager(this);
                 RetryPacket retry = (RetryPacket)packet;
                 connectionIds.U(((LongHeaderPacket)retry).v());
                 // Only the first Retry, while state is 1, is honoured; later ones are reported and
@@ -666,28 +666,28 @@ namespace CloudStorage
                             handshakeAcked = true;
                         }
 
-                        ackTracker.g(packet.uh(), (AckFrame2)frame, ArrayUtil.p());
+                        ackTracker.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, ArrayUtil.p());
                         break;
                     case 3:
                         RaiseError(1999, "Receive unsupported frame: ACK_ECN");
                         break;
                     case 4:
                         ResetStreamFrame2 resetFrame = (ResetStreamFrame2)frame;
-                        QuicStream2 resetStream = streams.Y(resetFrame.StreamId);
+                        QuicStream resetStream = streams.q(resetFrame.StreamId);
                         if (resetStream == null)
                         {
                             RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.StreamId);
                         }
                         else
                         {
-                            resetStream.U(resetFrame);
+                            resetStream.p(resetFrame);
                         }
 
                         break;
                     case 5:
                         StopSendingFrame2 stopFrame = (StopSendingFrame2)frame;
-                        ObjectList2 ackedPackets = ackTracker.b(stopFrame.StreamId);
-                        QuicStream2 stoppedStream = streams.Y(stopFrame.StreamId);
+                        ObjectList2 ackedPackets = ackTracker.TakeAppPacketsForStream(stopFrame.StreamId);
+                        QuicStream stoppedStream = streams.q(stopFrame.StreamId);
                         if (stoppedStream == null)
                         {
                             RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.StreamId);
@@ -695,12 +695,12 @@ namespace CloudStorage
                         else
                         {
                             OnPacketsAcked(ackedPackets);
-                            stoppedStream.p(stopFrame);
-                            pendingStreamIds.Remove(stoppedStream.S());
+                            stoppedStream.K(stopFrame);
+                            pendingStreamIds.Remove(stoppedStream.W());
                             for (int k = 0; k < streamsToSend.Count; k++)
                             {
-                                QuicStream2 queuedStream = (QuicStream2)streamsToSend[k];
-                                if (queuedStream.S() == stoppedStream.S())
+                                QuicStream queuedStream = (QuicStream)streamsToSend[k];
+                                if (queuedStream.W() == stoppedStream.W())
                                 {
                                     streamsToSend.a(k);
                                     break;
@@ -763,20 +763,20 @@ namespace CloudStorage
                     case 14:
                     case 15:
                         StreamFrame2 streamFrame = (StreamFrame2)frame;
-                        QuicStream2 dataStream = streams.Y(streamFrame.StreamId);
+                        QuicStream dataStream = streams.q(streamFrame.StreamId);
                         if (dataStream == null)
                         {
                             // STREAM frames for a stream that already existed and was closed end
                             // processing of this whole packet. The remaining frames and the
                             // loss-detector update are skipped.
-                            if (streams.b(streamFrame.StreamId))
+                            if (streams.F(streamFrame.StreamId))
                             {
                                 LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
                                 return;
                             }
 
                             LogVerbose("Open stream: " + streamFrame.StreamId);
-                            dataStream = streams.U(streamFrame.StreamId);
+                            dataStream = streams.l(streamFrame.StreamId);
                             if (dataStream == null)
                             {
                                 LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
@@ -793,7 +793,7 @@ namespace CloudStorage
 
                         if (streamFrame.Data.Length != 0)
                         {
-                            byte[] received = dataStream.C(streamFrame);
+                            byte[] received = dataStream.e(streamFrame);
                             if (received != null)
                             {
                                 this.OnStreamData(streamFrame.StreamId, received, 0, received.Length);
@@ -801,35 +801,35 @@ namespace CloudStorage
 
                             // Received bytes are credited to the stream's flow control after
                             // delivery.
-                            dataStream.q().NE(streamFrame.Data.Length);
+                            dataStream.D().uB(streamFrame.Data.Length);
                         }
 
                         if (streamFrame.IsFinished())
                         {
                             // A FIN closes the stream only when its state is 3; the stream is then
                             // dropped from the table.
-                            if (dataStream.K() == 3)
+                            if (dataStream.U() == 3)
                             {
                                 this.OnStreamFinished(streamFrame.StreamId);
-                                streams.M(streamFrame.StreamId);
+                                streams.I(streamFrame.StreamId);
                             }
                         }
 
                         break;
                     case 16:
                         MaxDataFrame2 maxDataFrame = (MaxDataFrame2)frame;
-                        flowControl.l(maxDataFrame.MaxData);
+                        flowControl.H(maxDataFrame.MaxData);
                         break;
                     case 17:
                         MaxStreamDataFrame2 maxStreamDataFrame = (MaxStreamDataFrame2)frame;
-                        QuicStream2 limitedStream = streams.Y(maxStreamDataFrame.StreamId);
+                        QuicStream limitedStream = streams.q(maxStreamDataFrame.StreamId);
                         if (limitedStream == null)
                         {
                             RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.StreamId);
                         }
                         else
                         {
-                            limitedStream.q().l(maxStreamDataFrame.MaxStreamData);
+                            limitedStream.D().H(maxStreamDataFrame.MaxStreamData);
                         }
 
                         break;
@@ -837,9 +837,9 @@ namespace CloudStorage
                         MaxStreamsFrame2 maxBidiStreamsFrame = (MaxStreamsFrame2)frame;
                         // MAX_STREAMS can only raise a limit; a value that is not larger is
                         // ignored.
-                        if (maxBidiStreamsFrame.MaxStreams > streams.x())
+                        if (maxBidiStreamsFrame.MaxStreams > streams.n())
                         {
-                            streams.S(maxBidiStreamsFrame.MaxStreams);
+                            streams.x(maxBidiStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -849,9 +849,9 @@ namespace CloudStorage
                         break;
                     case 19:
                         MaxStreamsFrame2 maxUniStreamsFrame = (MaxStreamsFrame2)frame;
-                        if (maxUniStreamsFrame.MaxStreams > streams.W())
+                        if (maxUniStreamsFrame.MaxStreams > streams.D())
                         {
-                            streams.g(maxUniStreamsFrame.MaxStreams);
+                            streams.o(maxUniStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -860,7 +860,7 @@ namespace CloudStorage
 
                         break;
                     case 20:
-                        if (flowControl.D())
+                        if (flowControl.T())
                         {
                             QueueFlowControlUpdate(false, -1);
                         }
@@ -872,12 +872,12 @@ namespace CloudStorage
                         break;
                     case 21:
                         StreamDataBlockedFrame2 blockedFrame = (StreamDataBlockedFrame2)frame;
-                        QuicStream2 blockedStream = streams.Y(blockedFrame.StreamId);
+                        QuicStream blockedStream = streams.q(blockedFrame.StreamId);
                         if (blockedStream == null)
                         {
                             RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.StreamId);
                         }
-                        else if (blockedStream.q().C())
+                        else if (blockedStream.D().x())
                         {
                             QueueFlowControlUpdate(true, blockedFrame.StreamId);
                         }
@@ -929,7 +929,7 @@ namespace CloudStorage
                 }
             }
 
-            lossDetector.C(packet);
+            lossDetector.ReceivePacket(packet);
             // Receiving a packet refreshes the idle timer and re-arms send tracking. This applies
             // only when an idle timeout was negotiated.
             if (idleTimeoutMs > 0)
@@ -1077,7 +1077,7 @@ namespace CloudStorage
             {
                 return 0;
             }
-            long timer = lossDetector.g();
+            long timer = lossDetector.GetNextAckTimer();
             if (timer == 0)
             {
                 return 20;
@@ -1138,7 +1138,7 @@ namespace CloudStorage
                 // On a forced send with nothing queued, the oldest unacked packet at this level is
                 // rebuilt with its first ACK from the end removed and a new packet number. Only
                 // when no such packet exists does SendForLevel fall back to a probe.
-                SentPacketInfo unacked = ackTracker.Y(level);
+                SentPacketInfo unacked = ackTracker.TakeFirstAckElicitingPacket(level);
                 if (unacked == null)
                     return false;
                 index = pendingPackets.Count;
@@ -1187,7 +1187,7 @@ namespace CloudStorage
             int size = 0;
             ObjectList2 frames = new ObjectList2();
             bool ackOnly = false;
-            long window = congestion.C();
+            long window = congestion.p();
             if (window <= 0)
             {
                 ackOnly = true;
@@ -1222,7 +1222,7 @@ namespace CloudStorage
                 }
             }
 
-            if (flowControl.PG() > 0 && !ackOnly && streamsToSend.Count > 0)
+            if (flowControl.ui() > 0 && !ackOnly && streamsToSend.Count > 0)
             {
                 while (streamsToSend.Count > 0)
                 {
@@ -1235,13 +1235,13 @@ namespace CloudStorage
                     }
 
                     int streamIndex = 0;
-                    QuicStream2 stream = (QuicStream2)streamsToSend[streamIndex];
-                    if (stream.q().PG() == 0)
+                    QuicStream stream = (QuicStream)streamsToSend[streamIndex];
+                    if (stream.D().ui() == 0)
                     {
                         // Skips streams whose own flow-control credit is zero and takes the first
                         // stream that can still send. If every queued stream is blocked, nothing
                         // is taken from the stream list this round.
-                        while (stream.q().PG() == 0)
+                        while (stream.D().ui() == 0)
                         {
                             streamIndex++;
                             if (!(streamIndex < streamsToSend.Count))
@@ -1249,7 +1249,7 @@ namespace CloudStorage
                                 break;
                             }
 
-                            stream = (QuicStream2)streamsToSend[streamIndex];
+                            stream = (QuicStream)streamsToSend[streamIndex];
                         }
 
                         if (!(streamIndex < streamsToSend.Count))
@@ -1263,15 +1263,15 @@ namespace CloudStorage
                     // round-robin.
                     streamsToSend.a(streamIndex);
                     int available = maxSize - size;
-                    StreamFrame2 streamFrame = stream.x(available);
+                    StreamFrame2 streamFrame = stream.T(available);
                     if (streamFrame != null)
                     {
                         frames.Add(streamFrame);
                         size = size + ((Frame2)streamFrame).GetEncodedLength();
                     }
-                    else if (stream.v())
+                    else if (stream.F())
                     {
-                        ObjectList2 closeFrames = stream.C();
+                        ObjectList2 closeFrames = stream.M();
                         for (int k = 0; k < closeFrames.Count; k++)
                         {
                             Frame2 closeFrame = (Frame2)closeFrames[k];
@@ -1279,20 +1279,20 @@ namespace CloudStorage
                             size = size + closeFrame.GetEncodedLength();
                         }
 
-                        this.OnStreamFinished(stream.S());
-                        streams.M(stream.S());
+                        this.OnStreamFinished(stream.W());
+                        streams.I(stream.W());
                     }
 
                     // A stream stays scheduled while it is not finished and still has data, or
                     // when it finished but just produced a frame. Otherwise its id is dropped from
                     // pendingStreamIds so ScheduleStream can queue it again later.
-                    if (!(stream.v() || !stream.J()) || (stream.v() && streamFrame != null))
+                    if (!(stream.F() || !stream.Y()) || (stream.F() && streamFrame != null))
                     {
                         streamsToSend.Add(stream);
                     }
                     else
                     {
-                        pendingStreamIds.Remove(stream.S());
+                        pendingStreamIds.Remove(stream.W());
                     }
                 }
             }
@@ -1328,17 +1328,17 @@ namespace CloudStorage
         }
         private void QueueBlockedFrames()
         {
-            if (flowControl.a())
+            if (flowControl.b())
             {
-                EnqueueFrame(new DataBlockedFrame2(flowControl.K()));
+                EnqueueFrame(new DataBlockedFrame2(flowControl.U()));
             }
 
             for (int index = 0; index < streamsToSend.Count; index++)
             {
-                QuicStream2 stream = (QuicStream2)streamsToSend[index];
-                if (stream.q().a())
+                QuicStream stream = (QuicStream)streamsToSend[index];
+                if (stream.D().b())
                 {
-                    EnqueueFrame(new StreamDataBlockedFrame2(stream.S(), stream.q().K()));
+                    EnqueueFrame(new StreamDataBlockedFrame2(stream.W(), stream.D().U()));
                 }
             }
         }
@@ -1347,29 +1347,29 @@ namespace CloudStorage
             AckFrame2 appAck;
             if (!this.handshakeDone)
             {
-                AckFrame2 initialAck = lossDetector.C(0, true);
+                AckFrame2 initialAck = lossDetector.BuildAckFrameFor(0, true);
                 if (initialAck != null)
                 {
                     pendingPackets.Add(BuildPaddedInitialPacket(initialAck));
                 }
 
-                AckFrame2 handshakeAck = lossDetector.C(1, true);
+                AckFrame2 handshakeAck = lossDetector.BuildAckFrameFor(1, true);
                 if (handshakeAck != null)
                 {
                     pendingPackets.Add(this.BuildSingleFrameHandshakePacket(handshakeAck));
                 }
             }
 
-            appAck = lossDetector.C(2, true);
+            appAck = lossDetector.BuildAckFrameFor(2, true);
             if (appAck != null)
                 EnqueueFrame(appAck);
         }
         private void CheckAckTimer()
         {
-            long deadline = ackTracker.N;
+            long deadline = ackTracker.lossDetectionTimer;
             if (deadline > 0 && ArrayUtil.p() > deadline)
             {
-                ackTracker.I();
+                ackTracker.OnLossDetectionTimeout();
             }
         }
         public void SendHandshakeData(byte[] data)
@@ -1385,7 +1385,7 @@ namespace CloudStorage
                     byte[] clientHello = this.tls.C(localParams).GetAwaiter().GetResult();
                     CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
                     initialFrames.Add(helloFrame);
-                    AckFrame2 initialAck = lossDetector.C(0, true);
+                    AckFrame2 initialAck = lossDetector.BuildAckFrameFor(0, true);
                     if (initialAck != null)
                     {
                         initialFrames.Add(initialAck);
@@ -1404,7 +1404,7 @@ namespace CloudStorage
                     ObjectList2 handshakeFrames = new ObjectList2();
                     CryptoFrame2 cryptoFrame = new CryptoFrame2(0, data);
                     handshakeFrames.Add(cryptoFrame);
-                    AckFrame2 handshakeAck = lossDetector.C(1, true);
+                    AckFrame2 handshakeAck = lossDetector.BuildAckFrameFor(1, true);
                     if (handshakeAck != null)
                     {
                         handshakeFrames.Add(handshakeAck);
@@ -1421,7 +1421,7 @@ namespace CloudStorage
                 case 4:
                     OneRttPacket appPacket = new OneRttPacket();
                     appPacket.x(connectionIds.I());
-                    appPacket.C(ackTracker.f++);
+                    appPacket.C(ackTracker.bytesInFlight++);
                     appPacket.x(connectionIds.I());
                     packet = appPacket;
                     break;
@@ -1437,7 +1437,7 @@ namespace CloudStorage
             {
                 sendBuffer.ResetBuffer();
                 packet.Ad(sendBuffer, this.tls);
-                ackTracker.U(packet);
+                ackTracker.OnPacketReceived(packet);
                 if (!(VX() < 2))
                 {
                     LogVerbose("==>" + packet.ToString());
@@ -1544,7 +1544,7 @@ namespace CloudStorage
             packet.J(initialPacketNumber);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
-            ((QuicPacket)packet).C(ackTracker.qqd++);
+            ((QuicPacket)packet).C(ackTracker.totalSent++);
             packet.C(version);
             for (int index = 0; index < frames.Count; index++)
             {
@@ -1566,7 +1566,7 @@ namespace CloudStorage
             packet.J(initialPacketNumber);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
-            ((QuicPacket)packet).C(ackTracker.p++);
+            ((QuicPacket)packet).C(ackTracker.totalAcked++);
             packet.C(connectionIds.x());
             packet.q(connectionIds.I());
             for (int index = 0; index < frames.Count; index++)
@@ -1585,7 +1585,7 @@ namespace CloudStorage
         }
         private OneRttPacket BuildAppPacket(ObjectList2 frames)
         {
-            AckFrame2 ack = lossDetector.C(2, true);
+            AckFrame2 ack = lossDetector.BuildAckFrameFor(2, true);
             if (ack != null)
             {
                 frames.Add(ack);
@@ -1593,7 +1593,7 @@ namespace CloudStorage
 
             OneRttPacket packet = new OneRttPacket();
             packet.x(connectionIds.I());
-            packet.C(ackTracker.f++);
+            packet.C(ackTracker.bytesInFlight++);
             packet.x(connectionIds.I());
             for (int index = 0; index < frames.Count; index++)
             {
@@ -1627,7 +1627,7 @@ namespace CloudStorage
         {
             return rtt;
         }
-        public FlowController GetFlowController()
+        public ConnectionFlowController GetFlowController()
         {
             return flowControl;
         }
@@ -1641,15 +1641,15 @@ namespace CloudStorage
                 return 0;
             // Sendable bytes are the lesser of the congestion window and the connection flow
             // credit, or 0 while sending is paused.
-            return System.Math.Min(congestion.C(), flowControl.PG());
+            return System.Math.Min(congestion.p(), flowControl.ui());
         }
         public void OnPacketSent(SentPacketInfo sentPacket)
         {
-            congestion.g(sentPacket.m);
+            congestion.J(sentPacket.m);
         }
         public void OnPacketsAcked(ObjectList2 ackedPackets)
         {
-            congestion.v(ackedPackets);
+            congestion.C(ackedPackets);
             for (int index = 0; index < ackedPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)ackedPackets[index];
@@ -1663,10 +1663,10 @@ namespace CloudStorage
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream2 stream = streams.Y(streamFrame.StreamId);
+                            QuicStream stream = streams.q(streamFrame.StreamId);
                             if (stream != null)
                             {
-                                stream.W(streamFrame);
+                                stream.H(streamFrame);
                             }
                             else
                             {
@@ -1675,7 +1675,7 @@ namespace CloudStorage
                         }
                         else if (frame is AckFrame2)
                         {
-                            lossDetector.p(packet.uh(), (AckFrame2)frame);
+                            lossDetector.LogAckFrame(packet.uh(), (AckFrame2)frame);
                         }
                     }
                 }
@@ -1683,7 +1683,7 @@ namespace CloudStorage
         }
         public void OnPacketsLost(ObjectList2 lostPackets)
         {
-            congestion.W(lostPackets);
+            congestion.r(lostPackets);
             for (int index = 0; index < lostPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)lostPackets[index];
@@ -1694,13 +1694,13 @@ namespace CloudStorage
                     // Lost Initial and Handshake packets are requeued whole under a fresh packet
                     // number from their own space. Lost app packets are split up: stream data is
                     // rescheduled and every other frame is queued again.
-                    packet.C(ackTracker.qqd++);
+                    packet.C(ackTracker.totalSent++);
                     pendingPackets.Add(packet);
                     LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
                 }
                 else if (packet is HandshakePacket)
                 {
-                    packet.C(ackTracker.p++);
+                    packet.C(ackTracker.totalAcked++);
                     pendingPackets.Add(packet);
                     LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
                 }
@@ -1713,10 +1713,10 @@ namespace CloudStorage
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream2 stream = streams.Y(streamFrame.StreamId);
+                            QuicStream stream = streams.q(streamFrame.StreamId);
                             // The stream is assumed to still exist; a lost frame for a removed
                             // stream would make stream null here.
-                            stream.l(streamFrame);
+                            stream.r(streamFrame);
                             ScheduleStream(stream);
                         }
                         else
@@ -1762,8 +1762,8 @@ namespace CloudStorage
         }
         public void DiscardKeys(int level)
         {
-            ObjectList2 discarded = ackTracker.M(level);
-            congestion.q(discarded);
+            ObjectList2 discarded = ackTracker.DiscardPacketNumberSpace(level);
+            congestion.e(discarded);
             // Dropping keys also drops queued packets of that level, walking backwards so removal
             // keeps indices valid.
             for (int index = pendingPackets.Count - 1; !(index < 0); index--)
@@ -1792,19 +1792,19 @@ namespace CloudStorage
         {
             if (!forStream)
             {
-                EnqueueFrame(new MaxDataFrame2(flowControl.Pd()));
+                EnqueueFrame(new MaxDataFrame2(flowControl.uR()));
             }
             else
             {
-                QuicStream2 stream = streams.Y(streamId);
-                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.q().Pd()));
+                QuicStream stream = streams.q(streamId);
+                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.D().uR()));
             }
         }
         public void ApplyPeerParams()
         {
             peerParams = this.tls.H();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
-            flowControl.l(peerParams.f);
+            flowControl.H(peerParams.f);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
             // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
             // 10000 → 10000.
@@ -1818,10 +1818,10 @@ namespace CloudStorage
             }
 
             // Local limits bound incoming streams and peer limits bound the streams we open.
-            streams.I(localParams.n);
-            streams.x(localParams.L);
-            streams.S(peerParams.n);
-            streams.g(peerParams.L);
+            streams.g(localParams.n);
+            streams.D(localParams.L);
+            streams.x(peerParams.n);
+            streams.o(peerParams.L);
         }
         public void OnHandshakeConfirmed()
         {
@@ -1891,12 +1891,12 @@ namespace CloudStorage
                 }
             }
         }
-        private void ScheduleStream(QuicStream2 stream)
+        private void ScheduleStream(QuicStream stream)
         {
             // pendingStreamIds guards streamsToSend against scheduling the same stream twice.
-            if (ObjectHelper.n(pendingStreamIds, stream.S()) == null)
+            if (ObjectHelper.n(pendingStreamIds, stream.W()) == null)
             {
-                ObjectHelper.U(pendingStreamIds, stream.S(), stream.S());
+                ObjectHelper.U(pendingStreamIds, stream.W(), stream.W());
                 streamsToSend.Add(stream);
             }
         }
@@ -1917,12 +1917,12 @@ namespace CloudStorage
 
             peerParams = null;
             connectionIds = new ConnectionIdSource();
-            streams = new StreamTable(this);
-            ackTracker = new AckTracker(this);
-            lossDetector = new LossDetector2(this);
+            streams = new StreamManager(this);
+            ackTracker = new SendManager(this);
+            lossDetector = new ReceiveManager(this);
             rtt = new RttEstimator();
-            congestion = new CongestionController(this);
-            flowControl = new FlowController(this, defaultStreamWindow, maxConnectionWindow);
+            congestion = new LossDetector(this);
+            flowControl = new ConnectionFlowController(this, defaultStreamWindow, maxConnectionWindow);
             pendingSendLevel = 0;
             handshakeDone = false;
             handshakeAcked = false;

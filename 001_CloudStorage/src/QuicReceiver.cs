@@ -304,7 +304,7 @@ namespace CloudStorage
 
 		internal long lossDetectionTimer = 0;
 
-		public SendManager(QuicConnection a)
+		public SendManager(IQuicConnection a)
 		{
 			this.spaces = new PacketNumberSpace[3];
 			this.totalSent = 0;
@@ -777,7 +777,7 @@ namespace CloudStorage
 	{
 		private AckState[] ackStates = null;
 
-		public ReceiveManager(QuicConnection a)
+		public ReceiveManager(IQuicConnection a)
 		{
 			this.ackStates = new AckState[3];
 			this.W = null;

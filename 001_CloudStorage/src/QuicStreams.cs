@@ -11,7 +11,7 @@ namespace CloudStorage {
 	/// in, x says the window is due for an update, uR moves it on). A stream's counts also go to the connection's.
 	/// </summary>
 	internal class FlowController {
-		protected readonly QuicConnection connection;
+		protected readonly IQuicConnection connection;
 		private readonly FlowController parent;
 		/// <summary>The stream this limits (-1: the connection).</summary>
 		private readonly long streamId;
@@ -24,7 +24,7 @@ namespace CloudStorage {
 		protected long window;
 		private readonly long maxWindow;
 
-		public FlowController(QuicConnection connection, FlowController parent, long streamId, long sendLimit, long window, long maxWindow) {
+		public FlowController(IQuicConnection connection, FlowController parent, long streamId, long sendLimit, long window, long maxWindow) {
 			this.connection = connection;
 			this.parent = parent;
 			this.streamId = streamId;
@@ -88,7 +88,7 @@ namespace CloudStorage {
 
 	/// <summary>The connection's flow control (MAX_DATA, DATA_BLOCKED).</summary>
 	internal sealed class ConnectionFlowController : FlowController {
-		public ConnectionFlowController(QuicConnection connection, long initialMaxData, long maxReceiveWindow)
+		public ConnectionFlowController(IQuicConnection connection, long initialMaxData, long maxReceiveWindow)
 			: base(connection, null, -1, 0, initialMaxData, maxReceiveWindow) {
 		}
 		/// <summary>True when the window given to the peer is due for an update.</summary>
@@ -102,13 +102,13 @@ namespace CloudStorage {
 	/// </summary>
 	internal sealed class LossDetector {
 		private const int MaxDatagramSize = 1200;
-		private readonly QuicConnection connection;
+		private readonly IQuicConnection connection;
 		private long congestionWindow = 10 * MaxDatagramSize;
 		private long slowStartThreshold = long.MaxValue;
 		private long bytesInFlight;
 		private long recoveryStart;
 
-		public LossDetector(QuicConnection connection) { this.connection = connection; }
+		public LossDetector(IQuicConnection connection) { this.connection = connection; }
 
 		public long p() { return congestionWindow - bytesInFlight; }
 
@@ -161,7 +161,7 @@ namespace CloudStorage {
 	internal sealed class QuicStream {
 		private const int SendBufferSize = 1048576;
 		private readonly long id;
-		private readonly QuicConnection connection;
+		private readonly IQuicConnection connection;
 		private readonly FlowController flow;
 		private readonly MemoryStream unsent = new MemoryStream();
 		private long sendOffset;
@@ -176,7 +176,7 @@ namespace CloudStorage {
 		private bool receiveClosed;
 		private readonly SortedDictionary<long, byte[]> outOfOrder = new SortedDictionary<long, byte[]>();
 
-		public QuicStream(long id, QuicConnection connection, ConnectionFlowController connectionFlow) {
+		public QuicStream(long id, IQuicConnection connection, ConnectionFlowController connectionFlow) {
 			this.id = id;
 			this.connection = connection;
 			TransportParameters peer = connection.GetPeerParameters();
@@ -338,7 +338,7 @@ namespace CloudStorage {
 	/// within this side's), lookup (q), removal (I) and the stream limits of both sides.
 	/// </summary>
 	internal sealed class StreamManager {
-		private readonly QuicConnection connection;
+		private readonly IQuicConnection connection;
 		private readonly Hashtable streams = new Hashtable();
 		private readonly ObjectList2 order = new ObjectList2();
 		private long peerBidiLimit = 0, peerUniLimit = 0;
@@ -346,7 +346,7 @@ namespace CloudStorage {
 		private long openedBidi, openedUni;
 		private readonly HashSet<long> removed = new HashSet<long>();
 
-		public StreamManager(QuicConnection connection) { this.connection = connection; }
+		public StreamManager(IQuicConnection connection) { this.connection = connection; }
 
 		/// <summary>Opens a stream of this side (null when the peer's limit is reached).</summary>
 		public QuicStream C(bool bidirectional, bool isClient) {
@@ -434,11 +434,11 @@ namespace CloudStorage {
 
 	internal sealed partial class SendManager {
 		/// <summary>The connection whose sent packets this tracks.</summary>
-		internal QuicConnection C;
+		internal IQuicConnection C;
 	}
 
 	internal sealed partial class ReceiveManager {
 		/// <summary>The connection whose received packets this acknowledges.</summary>
-		internal QuicConnection W;
+		internal IQuicConnection W;
 	}
 }
