@@ -35,6 +35,7 @@ namespace CloudStorage {
 		private Socket socket;
 		private Thread receiver;
 		private string remoteHost = "";
+		private string hostName = "";
 		private int remotePort;
 
 		protected ConnectionBase2(object owner, object context) : base(owner) {
@@ -44,7 +45,14 @@ namespace CloudStorage {
 		public int VX() { return logLevel; }
 		/// <summary>Clears the error kept from an earlier operation.</summary>
 		public void Vt() { J((Exception)null); }
-		public void jV(string host) { remoteHost = host ?? ""; }
+		/// <summary>Sets the remote host: the name that a connect gives (while the socket is closed), then the address
+		/// that each datagram comes from.</summary>
+		public void jV(string host) {
+			remoteHost = host ?? "";
+			if (!a()) hostName = remoteHost;
+		}
+		/// <summary>The host name given to the connect (the TLS server name).</summary>
+		public string GetRemoteHostName() { return hostName; }
 		public void jy(int port) { remotePort = port; }
 		public string ja() { return remoteHost; }
 		public int jB() { return remotePort; }

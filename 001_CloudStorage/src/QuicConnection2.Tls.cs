@@ -6,7 +6,7 @@ namespace CloudStorage {
 	internal partial class QuicConnection2 : IQuicConnection {
 		public long GetInitialMaxData() { return defaultStreamWindow; }
 		long IQuicConnection.GetStreamWindow() { return GetStreamReceiveWindow(); }
-		string IQuicConnection.GetRemoteHostName() { return ja(); }
+		string IQuicConnection.GetRemoteHostName() { return GetRemoteHostName(); }
 		string IQuicConnection.GetRemoteHost() { return ja(); }
 		Task IQuicConnection.SendClientHelloAsync(byte[] handshakeData) {
 			SendHandshakeData(handshakeData);
