@@ -53,16 +53,4 @@ namespace CloudStorage {
 		public static long v() { return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(); }
 		public static void g(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Buffer.BlockCopy(src, srcOffset, dst, dstOffset, count); }
 	}
-
-	/// <summary>The sync family's QUIC packet buffer (QuicConnection2): a ByteReader under the names its callers use.</summary>
-	internal sealed class PacketBuffer : ByteReader {
-		public PacketBuffer() { }
-		public PacketBuffer(byte[] data) : base(data) { }
-		public byte[] H() { return buf; }
-		public int S() { return fnu; }
-		/// <summary>The bytes not yet read.</summary>
-		public int q() { return a(); }
-		public byte[] K() { return l(); }
-		public void VQ() { ResetBuffer(); }
-	}
 }
