@@ -84,10 +84,10 @@ namespace CloudStorage {
 			ResetState();
 			return Task.FromResult(0);
 		}
+		/// <summary>The parsed response stays: the clients reset at the end of a request and read the answer after it; each new answer replaces it.</summary>
 		protected internal virtual void Reset() {
 			ResetRequestState();
 			ResetJsonWriter();
-			ResponseJson.r();
 		}
 		/// <summary>The clients override a protected ResetState; HttpRequestSender's public one stays as it is.</summary>
 		protected internal new virtual void ResetState() {
