@@ -178,10 +178,10 @@ namespace CloudStorage {
 			AuthorizationRequest = true;
 		}
 
-		/// <summary>Action 0 of the request loop: gets the token and makes it the request's Authorization.</summary>
+		/// <summary>Action 0 of the request loop: gets the token (kept bare) and makes "Bearer token" the request's Authorization.</summary>
 		protected internal override async Task u() {
-			string header = await AcquireTokenAsync(m == 0 || m == 3);
-			GB(header);
+			string token = await AcquireTokenAsync(m == 0 || m == 3);
+			GB(token.Length == 0 ? "" : "Bearer " + token);
 		}
 
 		/// <summary>The OAuth config level; other names go to the HTTP level.</summary>

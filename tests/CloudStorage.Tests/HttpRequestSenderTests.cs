@@ -11,7 +11,7 @@ namespace CloudStorage.Tests {
   // The async HTTP client (HttpRequestSender) on a loopback HTTP/1.1 server of the test's own.
   public class HttpRequestSenderTests {
     // Answers each request of a kept-alive connection by its path; records what it was sent.
-    sealed class Server : IDisposable {
+    internal sealed class Server : IDisposable {
       readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
       public readonly BlockingCollection<string> Requests = new BlockingCollection<string>();
       public int Port { get { return ((IPEndPoint)listener.LocalEndpoint).Port; } }
@@ -39,6 +39,7 @@ namespace CloudStorage.Tests {
             if (path == "/plain") answer = "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nX-Test: yes\r\nContent-Length: 5\r\n\r\nhello";
             else if (path == "/chunked") answer = "HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n3\r\nabc\r\n5\r\ndefgh\r\n0\r\n\r\n";
             else if (path == "/moved") answer = "HTTP/1.1 302 Found\r\nLocation: /plain\r\nContent-Length: 0\r\n\r\n";
+            else if (path == "/token") answer = "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 81\r\n\r\n{\"access_token\":\"tok123\",\"token_type\":\"Bearer\",\"expires_in\":3600,\"scope\":\"files\"}";
             else if (path == "/echo") answer = "HTTP/1.1 200 OK\r\nContent-Length: " + length + "\r\n\r\n" + Encoding.UTF8.GetString(body);
             else answer = "HTTP/1.1 404 Not Found\r\nContent-Length: 9\r\n\r\nnot found";
             byte[] bytes = Encoding.UTF8.GetBytes(answer);
