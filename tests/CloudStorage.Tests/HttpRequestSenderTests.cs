@@ -104,6 +104,11 @@ namespace CloudStorage.Tests {
         error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/missing")));
         Assert.Equal(151, error.U());
         Assert.Contains("404 Not Found", error.Message);
+
+        // HTTP/2 is had through TLS (ALPN "h2"); a plain URL is refused.
+        http.SetHttpVersion("2.0");
+        error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/plain")));
+        Assert.Equal(161, error.U());
       }
     }
   }
