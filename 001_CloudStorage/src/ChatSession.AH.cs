@@ -91,6 +91,18 @@ namespace CloudStorage {
 				}
 			}
 		}
+		/// <summary>TLS starts when the connection is up (implicit TLS, not through a firewall tunnel).</summary>
+		internal bool StartsTls() { return GetSslStartMode() == 1 && !UseFirewall(); }
+		/// <summary>The server's certificate: accepted when the platform finds no fault or it is the one set to be
+		/// accepted; the SSLServerAuthentication event may change that.</summary>
+		internal bool AcceptServerCertificate(System.Security.Cryptography.X509Certificates.X509Certificate certificate, System.Net.Security.SslPolicyErrors errors) {
+			byte[] encoded = certificate.GetRawCertData();
+			sslServerCertEncoded = encoded;
+			CertificateHandle accept = GetSSLAcceptServerCert();
+			bool[] accepted = { errors == System.Net.Security.SslPolicyErrors.None || (accept != null && Convert.ToBase64String(accept.pj()) == Convert.ToBase64String(encoded)) };
+			FireSSLServerAuthentication(encoded, certificate.Subject, certificate.Issuer, errors == System.Net.Security.SslPolicyErrors.None ? "OK" : errors.ToString(), accepted);
+			return accepted[0];
+		}
 		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
 		public ApiException awo { get { return GetPendingError() as ApiException; } }
 	}

@@ -17,7 +17,8 @@ namespace CloudStorage {
 		private string host = "";
 		private int port;
 		private TcpClient client;
-		private NetworkStream stream;
+		private System.IO.Stream stream;
+		private NetworkStream netStream;
 		private volatile bool acceptData = true;
 		private bool lineMode;
 		private byte[] lineTerminator = CharsetHolder.Empty;
@@ -58,7 +59,7 @@ namespace CloudStorage {
 		public bool IsBlocking() { return owner.GetTimeout() > 0; }
 
 		/// <summary>True while received bytes wait on the socket.</summary>
-		public bool IsBusy() { return stream != null && stream.DataAvailable; }
+		public bool IsBusy() { return stream != null && netStream.DataAvailable; }
 
 		public void SetLineMode(bool value) {
 			lineMode = value;
@@ -89,7 +90,7 @@ namespace CloudStorage {
 		public async Task a() {
 			await writeLock.WaitAsync();
 			try {
-				NetworkStream target = stream;
+				System.IO.Stream target = stream;
 				if (target != null) await target.FlushAsync();
 			}
 			finally {
@@ -136,8 +137,23 @@ namespace CloudStorage {
 				owner.OnTransportConnected(new ApiException(ex is SocketException ? ((SocketException)ex).ErrorCode : 101, "Cannot connect to " + host + ":" + port + ": " + ex.Message));
 				return;
 			}
+			netStream = connecting.GetStream();
+			System.IO.Stream opened = netStream;
+			if (owner.StartsTls()) {
+				// Implicit TLS (https): the handshake runs before the session hears it is connected.
+				try {
+					System.Net.Security.SslStream tls = new System.Net.Security.SslStream(netStream, false, (sender, certificate, chain, errors) => owner.AcceptServerCertificate(certificate, errors));
+					await tls.AuthenticateAsClientAsync(owner.GetRemoteHost());
+					opened = tls;
+				}
+				catch (Exception ex) {
+					connecting.Close();
+					owner.OnTransportConnected(new ApiException(ex is System.Security.Authentication.AuthenticationException ? 270 : 271, "TLS handshake failed: " + ex.Message));
+					return;
+				}
+			}
 			client = connecting;
-			stream = client.GetStream();
+			stream = opened;
 			lock (receiveLock) {
 				heldCount = 0;
 				limitReached = false;
@@ -146,7 +162,7 @@ namespace CloudStorage {
 			Task reading = ReadLoopAsync(stream, current);
 		}
 
-		private async Task ReadLoopAsync(NetworkStream source, int current) {
+		private async Task ReadLoopAsync(System.IO.Stream source, int current) {
 			byte[] buffer = new byte[65536];
 			ApiException error = null;
 			try {
@@ -161,15 +177,19 @@ namespace CloudStorage {
 				if (current == generation && client != null) error = new ApiException(ex is System.IO.IOException && ex.InnerException is SocketException ? ((SocketException)ex.InnerException).ErrorCode : 102, ex.Message);
 			}
 			if (current == generation) {
+				// What arrived before the close is taken by the session before it hears of the close: while it
+				// holds data in, the close waits (at most the session's timeout).
+				long until = MonotonicClock.v() + Math.Max(1, owner.GetTimeout()) * 1000L;
+				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.QC()) && MonotonicClock.v() < until) await Task.Delay(10);
 				lock (receiveLock) {
 					Pump();
 					if (heldCount > 0 && receiving && acceptData && owner.QC() && !limitReached) {
 						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
 						heldCount = 0;
-						owner.DeliverData(rest);
+						owner.DeliverData(rest, rest.Length);
 					}
 				}
-				Close(error);
+				if (current == generation) Close(error);
 			}
 		}
 
@@ -249,7 +269,7 @@ namespace CloudStorage {
 		}
 
 		public async Task WriteAsync(byte[] data, int offset, int count) {
-			NetworkStream target = stream;
+			System.IO.Stream target = stream;
 			if (target == null) throw new ApiException(1117, "Action impossible while not connected.");
 			await writeLock.WaitAsync();
 			try {
@@ -273,6 +293,7 @@ namespace CloudStorage {
 			TcpClient closing = client;
 			client = null;
 			stream = null;
+			netStream = null;
 			Interlocked.Increment(ref generation);
 			if (closing == null) return;
 			try {
