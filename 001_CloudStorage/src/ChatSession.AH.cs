@@ -3,9 +3,8 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call (part AH's list for part AB):
-	/// each one reaches a member ChatSession holds. Out of the build with HttpRequestSender; part AB may declare the
-	/// same names in its own files, and then they go from here (en, eo, eh, h went with part AB's commit 7452a10).
+	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call: each one reaches a member
+	/// ChatSession holds, or the connection under it (receive modes, TLS, the status-line read).
 	/// </summary>
 	internal partial class ChatSession {
 		/// <summary>The remote host and port of the next connect.</summary>
@@ -104,6 +103,6 @@ namespace CloudStorage {
 			return accepted[0];
 		}
 		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
-		public ApiException awo { get { return GetPendingError() as ApiException; } }
+		public new ApiException awo { get { return base.awo as ApiException; } }
 	}
 }

@@ -31,6 +31,11 @@ namespace CloudStorage {
 	/// <summary>The major version of the operating system.</summary>
 	internal static partial class PlatformInfo {
 		public static int GetMajorVersion() { return System.Environment.OSVersion.Version.Major; }
+		/// <summary>The platform's name and version (for messages).</summary>
+		public static string I() {
+			string runtime = System.Type.GetType("Mono.Runtime") != null ? "Mono " : "";
+			return runtime + System.Environment.OSVersion.ToString();
+		}
 	}
 
 	/// <summary>Closes a native handle that a component holds, and clears it.</summary>

@@ -12,5 +12,19 @@ namespace CloudStorage {
 		public void W(string name) { D(name); }
 		public byte[] o(string text) { return ByteEncoder.v(text, charset); }
 		public string Y(byte[] data) { return ByteEncoder.e(data, charset); }
+		/// <summary>The charset's .NET encoding (UTF-8 when the name is unknown).</summary>
+		public System.Text.Encoding GetEncoding() {
+			try {
+				return System.Text.Encoding.GetEncoding(charset);
+			} catch (System.ArgumentException) {
+				return System.Text.Encoding.UTF8;
+			}
+		}
+		/// <summary>Decodes count bytes of data from offset.</summary>
+		public string I(byte[] data, int offset, int count) {
+			byte[] part = new byte[count];
+			System.Buffer.BlockCopy(data, offset, part, 0, count);
+			return Y(part);
+		}
 	}
 }
