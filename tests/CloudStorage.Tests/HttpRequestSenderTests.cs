@@ -36,7 +36,8 @@ namespace CloudStorage.Tests {
             Requests.Add(head + "\r\n\r\n" + Encoding.UTF8.GetString(body));
             string path = head.Split(' ')[1];
             string answer;
-            if (path == "/plain") answer = "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nX-Test: yes\r\nContent-Length: 5\r\n\r\nhello";
+            if (path == "/ntlm") answer = Ntlm(head);
+            else if (path == "/plain") answer = "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nX-Test: yes\r\nContent-Length: 5\r\n\r\nhello";
             else if (path == "/chunked") answer = "HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n3\r\nabc\r\n5\r\ndefgh\r\n0\r\n\r\n";
             else if (path == "/moved") answer = "HTTP/1.1 302 Found\r\nLocation: /plain\r\nContent-Length: 0\r\n\r\n";
             else if (path == "/token") answer = "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 81\r\n\r\n{\"access_token\":\"tok123\",\"token_type\":\"Bearer\",\"expires_in\":3600,\"scope\":\"files\"}";
@@ -46,6 +47,26 @@ namespace CloudStorage.Tests {
             stream.Write(bytes, 0, bytes.Length);
           }
         }
+      }
+
+      // NTLM: no credentials, then the negotiate message, then the answer (user and domain checked) on the one connection.
+      static string Ntlm(string head) {
+        string auth = "";
+        foreach (string line in head.Split(new[] { "\r\n" }, StringSplitOptions.None))
+          if (line.StartsWith("Authorization: NTLM ")) auth = line.Substring(20);
+        if (auth.Length == 0) return "HTTP/1.1 401 Unauthorized\r\nWWW-Authenticate: NTLM\r\nContent-Length: 0\r\n\r\n";
+        byte[] message = Convert.FromBase64String(auth);
+        if (message[8] == 1) {
+          byte[] challenge = new byte[48];
+          Encoding.ASCII.GetBytes("NTLMSSP").CopyTo(challenge, 0);
+          challenge[8] = 2;
+          for (int i = 0; i < 8; i++) challenge[24 + i] = (byte)(i + 1);
+          return "HTTP/1.1 401 Unauthorized\r\nWWW-Authenticate: NTLM " + Convert.ToBase64String(challenge) + "\r\nContent-Length: 0\r\n\r\n";
+        }
+        string domain = Encoding.Unicode.GetString(message, BitConverter.ToInt32(message, 32), BitConverter.ToUInt16(message, 28));
+        string user = Encoding.Unicode.GetString(message, BitConverter.ToInt32(message, 40), BitConverter.ToUInt16(message, 36));
+        bool answered = message[8] == 3 && BitConverter.ToUInt16(message, 20) > 24;
+        return domain + "\\" + user == "DOM\\user" && answered ? "HTTP/1.1 200 OK\r\nContent-Length: 2\r\n\r\nin" : "HTTP/1.1 403 Forbidden\r\nContent-Length: 0\r\n\r\n";
       }
 
       static string ReadHead(Stream stream) {
@@ -104,6 +125,19 @@ namespace CloudStorage.Tests {
         error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/missing")));
         Assert.Equal(151, error.U());
         Assert.Contains("404 Not Found", error.Message);
+        server.Requests.Take();
+
+        // NTLM sign-in on a kept-alive connection: negotiate, challenge, NTLMv2 answer.
+        var ntlm = new HttpRequestSender(null, null);
+        ntlm.SetKeepAlive(true);
+        ntlm.SetAuthScheme(4);
+        ntlm.SetReferer("DOM\\user");
+        ntlm.SetAcceptHeader("password");
+        await ntlm.GetAsync(server.Url("/ntlm"));
+        Assert.Equal("in", Encoding.UTF8.GetString(ntlm.GetRawBody()));
+        Assert.DoesNotContain("Authorization", server.Requests.Take());
+        Assert.Contains("Authorization: NTLM TlRMTVNTUAAB", server.Requests.Take());
+        Assert.Contains("Authorization: NTLM TlRMTVNTUAAD", server.Requests.Take());
 
         // HTTP/2 is had through TLS (ALPN "h2"); a plain URL is refused.
         http.SetHttpVersion("2.0");
