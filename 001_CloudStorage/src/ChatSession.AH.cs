@@ -3,9 +3,8 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call (part AH's list for part AB):
-	/// each one reaches a member ChatSession holds. Out of the build with HttpRequestSender; part AB may declare the
-	/// same names in its own files, and then they go from here (en, eo, eh, h went with part AB's commit 7452a10).
+	/// The TCP client's names that HttpRequestSender, TransferBase and OAuthClient call: each one reaches a member
+	/// ChatSession holds, or the connection under it (receive modes, TLS, the status-line read).
 	/// </summary>
 	internal partial class ChatSession {
 		/// <summary>The remote host and port of the next connect.</summary>
@@ -91,7 +90,19 @@ namespace CloudStorage {
 				}
 			}
 		}
+		/// <summary>TLS starts when the connection is up (implicit TLS, not through a firewall tunnel).</summary>
+		internal bool StartsTls() { return GetSslStartMode() == 1 && !UseFirewall(); }
+		/// <summary>The server's certificate: accepted when the platform finds no fault or it is the one set to be
+		/// accepted; the SSLServerAuthentication event may change that.</summary>
+		internal bool AcceptServerCertificate(System.Security.Cryptography.X509Certificates.X509Certificate certificate, System.Net.Security.SslPolicyErrors errors) {
+			byte[] encoded = certificate.GetRawCertData();
+			sslServerCertEncoded = encoded;
+			CertificateHandle accept = GetSSLAcceptServerCert();
+			bool[] accepted = { errors == System.Net.Security.SslPolicyErrors.None || (accept != null && Convert.ToBase64String(accept.pj()) == Convert.ToBase64String(encoded)) };
+			FireSSLServerAuthentication(encoded, certificate.Subject, certificate.Issuer, errors == System.Net.Security.SslPolicyErrors.None ? "OK" : errors.ToString(), accepted);
+			return accepted[0];
+		}
 		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
-		public ApiException awo { get { return GetPendingError() as ApiException; } }
+		public new ApiException awo { get { return base.awo as ApiException; } }
 	}
 }
