@@ -41,10 +41,12 @@ namespace CloudStorage.Tests {
             else if (path == "/chunked") answer = "HTTP/1.1 200 OK\r\nTransfer-Encoding: chunked\r\n\r\n3\r\nabc\r\n5\r\ndefgh\r\n0\r\n\r\n";
             else if (path == "/moved") answer = "HTTP/1.1 302 Found\r\nLocation: /plain\r\nContent-Length: 0\r\n\r\n";
             else if (path == "/token") answer = "HTTP/1.1 200 OK\r\nContent-Type: application/json\r\nContent-Length: 81\r\n\r\n{\"access_token\":\"tok123\",\"token_type\":\"Bearer\",\"expires_in\":3600,\"scope\":\"files\"}";
+            else if (path == "/close") answer = "HTTP/1.0 200 OK\r\nContent-Type: text/plain\r\n\r\nto the close";
             else if (path == "/echo") answer = "HTTP/1.1 200 OK\r\nContent-Length: " + length + "\r\n\r\n" + Encoding.UTF8.GetString(body);
             else answer = "HTTP/1.1 404 Not Found\r\nContent-Length: 9\r\n\r\nnot found";
             byte[] bytes = Encoding.UTF8.GetBytes(answer);
             stream.Write(bytes, 0, bytes.Length);
+            if (path == "/close") return;
           }
         }
       }
@@ -94,6 +96,11 @@ namespace CloudStorage.Tests {
 
         await http.GetAsync(server.Url("/chunked"));
         Assert.Equal("abcdefgh", Encoding.UTF8.GetString(http.GetRawBody()));
+        server.Requests.Take();
+
+        // An HTTP/1.0 answer without a length: its body ends where the server closes the connection.
+        await http.GetAsync(server.Url("/close"));
+        Assert.Equal("to the close", Encoding.UTF8.GetString(http.GetRawBody()));
         server.Requests.Take();
 
         http.SetUrl(server.Url("/echo"));
