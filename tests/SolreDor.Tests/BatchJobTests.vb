@@ -99,7 +99,7 @@ Public Class BatchJobTests
 
     ''' <summary>The manual batch runs the files of its folder under the profile of slot 0, which Start loads.</summary>
     <Fact>
-    Public Sub ManualBatchWithDualThreadsProcessesEveryFile()
+    Public Sub ManualBatchProcessesEveryFileAndDualStaysTheEnterpriseEditions()
         Dim name As String = "Batch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Directory.CreateDirectory(Path.Combine(root, "out")).FullName
         WorkerJobTests.MakePage(Path.Combine(inFolder, "one.png"), "", "One")
@@ -110,13 +110,13 @@ Public Class BatchJobTests
                                  Dim watch As frmWatchFolder = WatchScreen(f)
                                  watch.btnStart.PerformClick()
                                  watch.btnStart.PerformClick()
-                                 ' more than one thread is the Enterprise edition's: the test begins behind the licence check
-                                 IRSession.EntEdition = True
+                                 ' more than one thread is the Enterprise edition's: behind the licence check the choice goes back to Single
                                  watch.cboMaxProcesses.SelectedItem = "Dual"
+                                 Assert.Equal("Single", watch.cboMaxProcesses.SelectedItem)
                                  watch.txtSourceFolder.Text = inFolder
                                  watch.txtDestFolder.Text = outFolder
                                  watch.btnStartThreads.PerformClick()
-                                 Assert.Equal(2, watch.lstThreads.Items.Count)
+                                 Assert.Equal(1, watch.lstThreads.Items.Count)
                                  Assert.True(WaitFor(Function() Released(outFolder).Length = 2), String.Join(",", Released(outFolder)))
                                  Assert.Equal({"one.pdf", "two.pdf"}, Released(outFolder))
                              End Using
