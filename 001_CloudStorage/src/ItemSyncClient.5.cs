@@ -4,12 +4,12 @@ using System.Threading.Tasks;
 using System.Security;
 
 namespace CloudStorage {
-	internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
+	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient {
 		#region Methods (2) 
 
 			// Public Methods (2) 
 
-		public async Task LoadItemPropertiesAsync(string ItemId, ItemData Record)
+		public async Task LoadItemPropertiesAsync(string ItemId, ItemDetailWriter Record)
 		{
 			// Each field is read only when the response has that property, so absent properties
 			// leave the record unchanged.
