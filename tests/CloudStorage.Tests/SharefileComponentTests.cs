@@ -11,9 +11,7 @@ namespace CloudStorage.Tests {
   // client pointed there by CloudStorageShareFileURL.
   [Collection("Async HTTP clients")]
   public class SharefileComponentTests {
-    // Skipped: it passes about one run in three. The async HTTP stack sometimes loses the stand-in's answer (python's
-    // http.server closes the connection right after it): "Cannot parse status line", or an empty body.
-    [Fact(Skip = "the async HTTP stack sometimes loses an answer followed at once by the connection's close")]
+    [Fact]
     public void ListsUploadsAndDownloadsAnItem() {
       string data = Path.Combine(Path.GetTempPath(), "sf-" + Guid.NewGuid().ToString("N"));
       Directory.CreateDirectory(data);
