@@ -139,7 +139,8 @@ namespace CloudStorage {
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
-		public string GetResponseText() { return awn.Y(tb()); }
+		/// <summary>The text of the selected JSON value (ItemSyncClient reads ids and URIs with it).</summary>
+		public string GetResponseText() { return I(); }
 		/// <summary>Writes a JSON string property.</summary>
 		public Task i(string name, string value) {
 			RequestJson.String(name, value);
@@ -189,7 +190,7 @@ namespace CloudStorage {
 
 	/// <summary>Base of the XML service clients (Azure Blob, Azure File): requests with a body, and the response XML
 	/// selected by path ("/EnumerationResults/Blobs", the i-th child as "/PageList" with index i).</summary>
-	internal abstract class XmlResponseBase : TransferBase {
+	internal abstract partial class XmlResponseBase : TransferBase {
 		private System.Xml.XmlDocument responseXml;
 		private System.Xml.XmlNode selected;
 		private string lastRequestText = "";
@@ -288,8 +289,11 @@ namespace CloudStorage {
 		}
 		/// <summary>Selects the index-th (1-based) child of path.</summary>
 		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }
-		/// <summary>The selected node's text.</summary>
-		public string Z() { return GetNodeText(); }
+		/// <summary>The selected node's text as a number (the clients read lengths and range ends with it).</summary>
+		public long Z() {
+			long value;
+			return long.TryParse(GetNodeText().Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
+		}
 
 		private void Select(string path) {
 			System.Xml.XmlNode node = Find(path);

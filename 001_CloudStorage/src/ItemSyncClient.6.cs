@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage
 {
-    internal sealed partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
+    internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
     {
         /// <summary>
         /// Builds the request body for the operation picked by index, then hands it to
@@ -15,7 +15,7 @@ namespace CloudStorage
         private async Task RunRequestAsync(int index)
         {
             TextBuffer2 body = new TextBuffer2();
-            ItemData item = null;
+            ItemDetailWriter item = null;
             LinkOptionsData link = null;
             PermissionOptionsData permission = null;
             switch (index)
