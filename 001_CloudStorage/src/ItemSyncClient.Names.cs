@@ -41,6 +41,8 @@ namespace CloudStorage {
     private TextBuffer2 localFile { get { return new TextBuffer2(GetLocalFile()); } }
 
     private void pd() { EnsureSubdomainSet(); }
+    /// <summary>Ends a request: its headers and parameters are dropped once its answer is read.</summary>
+    private void GE() { ResetRequest(); }
     private void jy(string value, string message) { CheckNotEmpty(value, message); }
     private void Y(string id, int kind) { ValidateItemId(id, kind); }
     private ItemDetailWriter FindItem(string id) { return FindShareItem(id); }
