@@ -466,6 +466,8 @@ namespace CloudStorage {
 		public void EnableVersioning() { Wait(SetVersioningAsync(true, CancellationToken.None)); }
 		public string GetBucketLocation() { return Wait(GetBucketLocationAsync(CancellationToken.None)); }
 		public void GetObject(string objectName) { Wait(GetObjectAsync(objectName, CancellationToken.None)); }
+		public void SetContainer(string value) { SetBucket(value); }
+		public Task DownloadFileAsync(string objectName) { return GetObjectAsync(objectName, CancellationToken.None); }
 		public void GetObjectInfo(string objectName) { Wait(GetObjectInfoAsync(objectName, CancellationToken.None)); }
 		public void ListBuckets(Action<string, string> onBucket) { Wait(ListBucketsAsync(onBucket, CancellationToken.None)); }
 		public void ListObjects() { Wait(ListObjectsAsync(CancellationToken.None)); }

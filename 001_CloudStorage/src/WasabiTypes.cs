@@ -64,6 +64,22 @@ namespace CloudStorage {
 			if (htl.W() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
 		}
 
+		public void SetContainer(string value) { htl.S(value); }
+
+		/// <summary>Gets an object of the bucket into the output stream or local file, else the object data (A).</summary>
+		public async Task DownloadFileAsync(string path) {
+			qa();
+			TextBuffer2 url = new TextBuffer2();
+			e(htl.K(), path, url);
+			BeginTransfer(true);
+			try {
+				await SendRequestAsync2(url.K(), 1, "", false);
+			} finally {
+				FinishTransfer();
+			}
+			await StartUploadAsync(A, true);
+		}
+
 		/// <summary>The URL of an object in a bucket (path style, the key's segments URL-encoded); an empty path is the bucket.</summary>
 		protected internal void e(string bucket, string path, TextBuffer2 result) {
 			StringBuilder address = new StringBuilder(ServiceUrl()).Append('/').Append(Uri.EscapeDataString(bucket ?? ""));
