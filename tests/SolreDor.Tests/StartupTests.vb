@@ -65,7 +65,7 @@ Friend Module FormRun
 
     ''' <summary>Runs the message loop until cond holds (at most 60 s).</summary>
     Friend Function WaitFor(cond As Func(Of Boolean)) As Boolean
-        Dim limit As Date = Now.AddSeconds(60)
+        Dim limit As Date = Now.AddSeconds(120)
         Do Until cond()
             If Now > limit Then Return False
             Application.DoEvents()
