@@ -63,7 +63,7 @@ Friend Module FormRun
         Next
     End Sub
 
-    ''' <summary>Runs the message loop until cond holds (at most 60 s).</summary>
+    ''' <summary>Runs the message loop until cond holds (at most 120 s).</summary>
     Friend Function WaitFor(cond As Func(Of Boolean)) As Boolean
         Dim limit As Date = Now.AddSeconds(120)
         Do Until cond()
