@@ -1,5 +1,7 @@
-// A short caller of the library's async S3 and Amazons3 components. The service's address is the setting
-// CloudStorageS3URL (e.g. a local moto_server); the keys are the arguments (any pair for moto).
+// A short caller of the library's async S3, Amazons3, Azureblob and Sharefile components. The S3 address is the
+// setting CloudStorageS3URL (e.g. a local moto_server); the keys are the arguments (any pair for moto). Azureblob runs
+// when CloudStorageAzureBlobURL names a Blob service (e.g. azurite), with the account and key in AzureAccount and
+// AzureKey; Sharefile runs when CloudStorageShareFileURL names the ShareFile API, with its token in ShareFileToken.
 using System;
 using System.IO;
 using System.Linq;
@@ -47,6 +49,32 @@ static class Program {
 		await amazons3.GetObject("docs/file.txt");
 		Console.WriteLine("Amazons3: got docs/file.txt: " + File.ReadAllText(file));
 		File.Delete(file);
+
+		if (Environment.GetEnvironmentVariable("CloudStorageAzureBlobURL") != null) {
+			Azureblob blob = new Azureblob { Account = Environment.GetEnvironmentVariable("AzureAccount"), AccessKey = Environment.GetEnvironmentVariable("AzureKey") };
+			await blob.CreateContainer("example-container");
+			blob.OnContainerList += (sender, e) => Console.WriteLine("Azureblob: container " + e.Name);
+			await blob.ListContainers();
+			blob.Container = "example-container";
+			blob.BlobData = "a blob's text";
+			await blob.PutBlob("docs/blob.txt");
+			blob.OnBlobList += (sender, e) => Console.WriteLine("Azureblob: blob " + e.Name);
+			await blob.ListBlobs();
+			blob.BlobData = "";
+			await blob.GetBlob("docs/blob.txt");
+			Console.WriteLine("Azureblob: got docs/blob.txt: " + blob.BlobData);
+		}
+
+		if (Environment.GetEnvironmentVariable("CloudStorageShareFileURL") != null) {
+			Sharefile sharefile = new Sharefile { AccountSubdomain = "example", Authorization = "Bearer " + Environment.GetEnvironmentVariable("ShareFileToken") };
+			sharefile.OnItemList += (sender, e) => Console.WriteLine("Sharefile: item " + e.Name);
+			sharefile.ItemData = "an item's text";
+			string id = await sharefile.UploadFile("item.txt", "home");
+			await sharefile.ListItems("home");
+			sharefile.ItemData = "";
+			await sharefile.DownloadFile(id);
+			Console.WriteLine("Sharefile: got item.txt: " + sharefile.ItemData);
+		}
 		return 0;
 	}
 }
