@@ -91,6 +91,8 @@ namespace CloudStorage.Tests {
         File.Delete(file);
         await s3.GetObject("Batch 7/page.txt");
         Assert.Equal("release page", File.ReadAllText(file));
+        File.Delete(file);
+        Assert.Equal(404, (await Assert.ThrowsAsync<CloudStorageAmazons3Exception>(() => s3.GetObject("Batch 7/missing.txt"))).Code);
       } finally {
         File.Delete(file);
       }

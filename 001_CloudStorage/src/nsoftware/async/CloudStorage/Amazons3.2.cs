@@ -97,5 +97,9 @@ namespace nsoftware.async.CloudStorage {
 		private static void Call(Action call) {
 			try { call(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); }
 		}
+
+		private static T Call<T>(Func<T> call) {
+			try { return call(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); }
+		}
 	}
 }

@@ -451,9 +451,9 @@ namespace nsoftware.async.CloudStorage{
  { 
             // The blocking call on obj runs on a thread-pool thread. The token only stops the work
             // if it is cancelled before the work starts; once obj is running it is not
-            // interrupted. An ApiException from obj is not wrapped here, so the awaiting caller
-            // gets it unchanged.
-            await System.Threading.Tasks.Task.Run(()=>obj.AbortMultipartUpload(objectName, uploadId), cancellationToken);
+            // interrupted. An ApiException from obj reaches the awaiting caller as
+            // CloudStorageAmazons3Exception (Call).
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.AbortMultipartUpload(objectName, uploadId)), cancellationToken);
         }
 
         /// <summary>
@@ -470,7 +470,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task AddMetadata(string name, string value, System.Threading.CancellationToken cancellationToken)
  { 
             // The metadata is kept in obj for a later request. This call itself sends nothing.
-            await System.Threading.Tasks.Task.Run(()=>obj.AddMetadata(name, value), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.AddMetadata(name, value)), cancellationToken);
         }
 
         /// <summary>
@@ -487,7 +487,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task AddQueryParam(string name, string value, System.Threading.CancellationToken cancellationToken)
  { 
             // The parameter is added to the same list exposed through QueryParams.
-            await System.Threading.Tasks.Task.Run(()=>obj.AddQueryParam(name, value), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.AddQueryParam(name, value)), cancellationToken);
         }
 
         /// <summary>
@@ -505,7 +505,7 @@ namespace nsoftware.async.CloudStorage{
  { 
             // The data comes from whatever source obj is set to for uploads. Only the object name
             // is passed here.
-            await System.Threading.Tasks.Task.Run(()=>obj.AppendObject(objectName), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.AppendObject(objectName)), cancellationToken);
         }
 
         /// <summary>
@@ -523,7 +523,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // The result comes from obj, and this wrapper adds no check of its own. Cancellation
             // only works before the task starts.
-            return await System.Threading.Tasks.Task.Run(()=>obj.BucketExists(), cancellationToken);
+            return await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.BucketExists()), cancellationToken);
         }
 
         /// <summary>
@@ -540,7 +540,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task<bool> CheckVersioningEnabled(System.Threading.CancellationToken cancellationToken)
         {
             // The result of obj is returned through the task unchanged.
-            return await System.Threading.Tasks.Task.Run(()=>obj.CheckVersioningEnabled(), cancellationToken);
+            return await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CheckVersioningEnabled()), cancellationToken);
         }
 
         /// <summary>
@@ -558,7 +558,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // The part list used to complete the upload comes from the state in obj, not from a
             // parameter.
-            await System.Threading.Tasks.Task.Run(()=>obj.CompleteMultipartUpload(objectName, uploadId), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CompleteMultipartUpload(objectName, uploadId)), cancellationToken);
         }
 
         /// <summary>
@@ -576,7 +576,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // The same call both reads and writes a setting, depending on the string. The result
             // string comes back through the task.
-            return await System.Threading.Tasks.Task.Run(()=>obj.Config(configurationString), cancellationToken);
+            return await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.Config(configurationString)), cancellationToken);
         }
 
         /// <summary>
@@ -593,7 +593,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task CopyObject(string srcObjectName, string destBucket, string destObjectName, System.Threading.CancellationToken cancellationToken)
         {
             // The source bucket comes from the component's state, not from a parameter here.
-            await System.Threading.Tasks.Task.Run(()=>obj.CopyObject(srcObjectName, destBucket, destObjectName), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CopyObject(srcObjectName, destBucket, destObjectName)), cancellationToken);
         }
 
         /// <summary>
@@ -611,7 +611,7 @@ namespace nsoftware.async.CloudStorage{
  { 
             // The part number and upload ID must name an upload that is already open. This wrapper
             // does not check them.
-            await System.Threading.Tasks.Task.Run(()=>obj.CopyPart(srcObjectName, destBucket, destObjectName, destPartNumber, destUploadId), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CopyPart(srcObjectName, destBucket, destObjectName, destPartNumber, destUploadId)), cancellationToken);
         }
 
         /// <summary>
@@ -628,7 +628,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task CreateBucket(System.Threading.CancellationToken cancellationToken)
         {
             // The bucket to create comes from the component's state, because no name is passed.
-            await System.Threading.Tasks.Task.Run(()=>obj.CreateBucket(), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CreateBucket()), cancellationToken);
         }
 
         /// <summary>
@@ -645,7 +645,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task CreateObject(string objectName, System.Threading.CancellationToken cancellationToken)
         {
             // The object's contents come from obj's configured upload source.
-            await System.Threading.Tasks.Task.Run(()=>obj.CreateObject(objectName), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.CreateObject(objectName)), cancellationToken);
         }
 
         /// <summary>
@@ -662,7 +662,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task DeleteBucket(System.Threading.CancellationToken cancellationToken)
         {
             // This acts on the current bucket in the component's state.
-            await System.Threading.Tasks.Task.Run(()=>obj.DeleteBucket(), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.DeleteBucket()), cancellationToken);
         }
 
         /// <summary>
@@ -679,7 +679,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task DeleteObject(string objectName, System.Threading.CancellationToken cancellationToken)
         {
             // Any VersionId that is set stays in obj and can affect this call.
-            await System.Threading.Tasks.Task.Run(()=>obj.DeleteObject(objectName), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.DeleteObject(objectName)), cancellationToken);
         }
 
         /// <summary>
@@ -696,7 +696,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task DisableVersioning(System.Threading.CancellationToken cancellationToken)
         {
             // This works on the bucket held in the component's state.
-            await System.Threading.Tasks.Task.Run(()=>obj.DisableVersioning(), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.DisableVersioning()), cancellationToken);
         }
 
         /// <summary>
@@ -714,7 +714,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // This runs on a thread-pool thread, so event handlers raised here may not run on the
             // caller's thread.
-            await System.Threading.Tasks.Task.Run(()=>obj.DoEvents(), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.DoEvents()), cancellationToken);
         }
 
         /// <summary>
@@ -731,7 +731,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task EnableVersioning(System.Threading.CancellationToken cancellationToken)
         {
             // This works on the bucket held in the component's state.
-            await System.Threading.Tasks.Task.Run(()=>obj.EnableVersioning(), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.EnableVersioning()), cancellationToken);
         }
 
         /// <summary>
@@ -748,7 +748,7 @@ namespace nsoftware.async.CloudStorage{
         public async System.Threading.Tasks.Task<string> GetBucketLocation(System.Threading.CancellationToken cancellationToken)
         {
             // The region text comes from obj unchanged.
-            return await System.Threading.Tasks.Task.Run(()=>obj.GetBucketLocation(), cancellationToken);
+            return await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.GetBucketLocation()), cancellationToken);
         }
 
         /// <summary>
@@ -766,7 +766,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // The link is built by obj. The value of expires is passed through with no range check
             // here.
-            return await System.Threading.Tasks.Task.Run(()=>obj.GetLink(objectName, expires), cancellationToken);
+            return await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.GetLink(objectName, expires)), cancellationToken);
         }
 
         /// <summary>
@@ -784,7 +784,7 @@ namespace nsoftware.async.CloudStorage{
         {
             // Whether an existing local file is replaced depends on Overwrite, and resuming
             // depends on StartByte and Range.
-            await System.Threading.Tasks.Task.Run(()=>obj.GetObject(objectName), cancellationToken);
+            await System.Threading.Tasks.Task.Run(()=>Call(()=>obj.GetObject(objectName)), cancellationToken);
         }
 
         /// <summary>
