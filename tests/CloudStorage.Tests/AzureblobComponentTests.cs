@@ -30,6 +30,7 @@ namespace CloudStorage.Tests {
         blob.BlobData = "";
         blob.GetBlob("Batch 7/page1.txt").GetAwaiter().GetResult();
         Assert.Equal("page 1 of batch 7", blob.BlobData);
+        Assert.Equal(404, Assert.Throws<CloudStorageAzureblobException>(() => blob.GetBlob("Batch 7/missing.txt").GetAwaiter().GetResult()).Code);
       } finally {
         Environment.SetEnvironmentVariable("CloudStorageAzureBlobURL", null);
       }

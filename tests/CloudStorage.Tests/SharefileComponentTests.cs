@@ -39,6 +39,7 @@ namespace CloudStorage.Tests {
         sharefile.ItemData = "";
         sharefile.DownloadFile(id).GetAwaiter().GetResult();
         Assert.Equal("page 1 of batch 7", sharefile.ItemData);
+        Assert.Equal(404, Assert.Throws<CloudStorageSharefileException>(() => sharefile.DownloadFile("fimissing").GetAwaiter().GetResult()).Code);
       } finally {
         Environment.SetEnvironmentVariable("CloudStorageShareFileURL", null);
         server.Kill();

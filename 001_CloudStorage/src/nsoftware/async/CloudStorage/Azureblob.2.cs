@@ -105,11 +105,11 @@ namespace nsoftware.async.CloudStorage {
       Raise(OnLog, new AzureblobLogEventArgs { Charset = Charset(), _LogLevel = logLevel, _Message = message, _LogType = logType }, "Log");
     }
 
-    private static async Task Call(Func<Task> call) {
+    private async Task Call(Func<Task> call) {
       try {
         await call();
       } catch (ApiException ex) {
-        throw new CloudStorageAzureblobException(ex);
+        throw new CloudStorageAzureblobException(ex, obj);
       }
     }
 

@@ -105,11 +105,11 @@ namespace nsoftware.@async.CloudStorage {
 			Raise(OnLog, new SharefileLogEventArgs { Charset = Charset(), _LogLevel = logLevel, _Message = message, _LogType = logType }, "Log");
 		}
 
-		private static async Task Call(Func<Task> call) {
+		private async Task Call(Func<Task> call) {
 			try {
 				await call();
 			} catch (ApiException ex) {
-				throw new CloudStorageSharefileException(ex);
+				throw new CloudStorageSharefileException(ex, obj);
 			}
 		}
 
@@ -122,7 +122,7 @@ namespace nsoftware.@async.CloudStorage {
 			try {
 				return await obj.UploadFileAsync(fileName, folderId);
 			} catch (ApiException ex) {
-				throw new CloudStorageSharefileException(ex);
+				throw new CloudStorageSharefileException(ex, obj);
 			}
 		}
 		/// <summary>Downloads a file item to LocalFile, else into ItemData.</summary>
