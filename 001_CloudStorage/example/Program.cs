@@ -52,7 +52,7 @@ static class Program {
 
 		if (Environment.GetEnvironmentVariable("CloudStorageAzureBlobURL") != null) {
 			Azureblob blob = new Azureblob { Account = Environment.GetEnvironmentVariable("AzureAccount"), AccessKey = Environment.GetEnvironmentVariable("AzureKey") };
-			await blob.CreateContainer("example-container");
+			try { await blob.CreateContainer("example-container"); } catch (CloudStorageAzureblobException ex) when (ex.Code == 409) { Console.WriteLine("Azureblob: container exists"); }
 			blob.OnContainerList += (sender, e) => Console.WriteLine("Azureblob: container " + e.Name);
 			await blob.ListContainers();
 			blob.Container = "example-container";
