@@ -4832,6 +4832,7 @@ Partial Class frmMain
         Me.rbRedactBlack.Name = "rbRedactBlack"
         Me.rbRedactBlack.Text = "Redact Black"
         Me.rbRedactBlack.AutoSize = True
+        Me.rbRedactBlack.Checked = True
         Me.RibbonBarPrivacyViewer.Name = "RibbonBarPrivacyViewer"
         Me.RibbonBarPrivacyViewer.Text = "Privacy Viewer"
         Me.RibbonBarPrivacyViewer.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.ItemContainer20, Me.ItemContainer23, Me.ItemContainer22})
