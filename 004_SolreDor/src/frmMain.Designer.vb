@@ -5814,6 +5814,7 @@ Partial Class frmMain
         Me.TabControlPanel6.Controls.Add(Me.TabControlLeftPanel)
         Me.TabBookmarks.Name = "TabBookmarks"
         Me.TabBookmarks.Text = "Bookmarks"
+        Me.OpenFileDialog1.FileName = "OpenFileDialog1"
         Me.FlyoutMain.TargetControl = Me.GdViewer1
         Me.FlyoutPages.TargetControl = Me.ThumbPages2
         Me.tabMain.Name = "tabMain"

@@ -188,6 +188,38 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
+    ''' <summary>A PDF that LibreOffice writes from a DOCX of the given lines (a form feed starts a new page).</summary>
+    Private Shared Function LibreOfficePdf(dir As String, ParamArray lines As String()) As String
+        File.WriteAllLines(Path.Combine(dir, "record.txt"), lines)
+        For Each target As String In {"docx record.txt", "pdf record.docx"}
+            Dim p As Process = Process.Start(New ProcessStartInfo("soffice", "-env:UserInstallation=file://" & dir & "/lo --headless --convert-to " & target) With {.WorkingDirectory = dir, .UseShellExecute = False})
+            Assert.True(p.WaitForExit(180000), "soffice did not finish")
+        Next
+        Return Path.Combine(dir, "record.pdf")
+    End Function
+
+    ''' <summary>
+    ''' A LibreOffice-made PDF whose first page is blank: its pages are taken as image pages, the SSN search
+    ''' OCRs them, and approving the matches blacks both SSNs out of the text page.
+    ''' </summary>
+    <Fact>
+    Public Sub ApprovedSSNsAreRedactedFromTheOCRPage()
+        Dim pdf As String = LibreOfficePdf(NewFolder(), ChrW(12) & "Employee record", "Mine 123-45-6789 and yours 987-65-4321", "Contact: john.doe@example.com")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Dim combo = CType(Field(f, "comboRegex"), ComboBox)
+                           f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
+                           combo.SelectedIndex = combo.FindStringExact("SSN")
+                           CType(Field(f, "rbAllPages"), RadioButton).Checked = True
+                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Assert.Equal(2, f.lstSearchResults.Items.Count)
+                           CType(Field(f, "btnPatternApprove"), Object).PerformClick()
+                           Dim text As String = PdfText(f.GDcurrentPDF)
+                           Assert.DoesNotContain("123-45-6789", text)
+                           Assert.DoesNotContain("987-65-4321", text)
+                       End Sub)
+    End Sub
+
     ''' <summary>
     ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode);
     ''' saving the splits is refused in restricted mode.
@@ -207,10 +239,8 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
-    ''' <summary>The scanner stand-in's source hands over the pages of its feed folder; they join the open document.</summary>
-    <Fact>
-    Public Sub ScannedPagesAreAddedToTheOpenDocument()
-        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "cover.pdf"), "Cover letter")
+    ''' <summary>A feed folder of two pages for the scanner stand-in (setting ScannerFeedFolder).</summary>
+    Private Shared Function ScannerFeed() As String
         Dim feed As String = NewFolder()
         For Each name As String In {"page1.png", "page2.png"}
             Using b As New Bitmap(850, 1100), g As Graphics = Graphics.FromImage(b)
@@ -220,7 +250,14 @@ Public Class ComposerJobTests
                 b.Save(Path.Combine(feed, name), Imaging.ImageFormat.Png)
             End Using
         Next
-        Environment.SetEnvironmentVariable("ScannerFeedFolder", feed)
+        Return feed
+    End Function
+
+    ''' <summary>The scanner stand-in's source hands over the pages of its feed folder; they join the open document.</summary>
+    <Fact>
+    Public Sub ScannedPagesAreAddedToTheOpenDocument()
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "cover.pdf"), "Cover letter")
+        Environment.SetEnvironmentVariable("ScannerFeedFolder", ScannerFeed())
         Try
             WithMainWindow(Sub(f)
                                OpenFile(f, pdf)
@@ -228,6 +265,21 @@ Public Class ComposerJobTests
                                Assert.Equal(3, f.GDcurrentPDF.GetPageCount)
                                Assert.Equal(3, f.ThumbPages2.ItemCount)
                                Assert.Equal(2, DocNodes(f).Count)
+                           End Sub)
+        Finally
+            Environment.SetEnvironmentVariable("ScannerFeedFolder", Nothing)
+        End Try
+    End Sub
+
+    ''' <summary>A scan as the first action after the start makes the project of the feed folder's pages.</summary>
+    <Fact>
+    Public Sub ScanAsTheFirstActionStartsTheProject()
+        Environment.SetEnvironmentVariable("ScannerFeedFolder", ScannerFeed())
+        Try
+            WithMainWindow(Sub(f)
+                               f.btnDocScan.PerformClick()
+                               Assert.Equal(2, f.GDcurrentPDF.GetPageCount)
+                               Assert.Equal(2, f.ThumbPages2.ItemCount)
                            End Sub)
         Finally
             Environment.SetEnvironmentVariable("ScannerFeedFolder", Nothing)
