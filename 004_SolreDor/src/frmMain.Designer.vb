@@ -4832,6 +4832,7 @@ Partial Class frmMain
         Me.rbRedactBlack.Name = "rbRedactBlack"
         Me.rbRedactBlack.Text = "Redact Black"
         Me.rbRedactBlack.AutoSize = True
+        Me.rbRedactBlack.Checked = True
         Me.RibbonBarPrivacyViewer.Name = "RibbonBarPrivacyViewer"
         Me.RibbonBarPrivacyViewer.Text = "Privacy Viewer"
         Me.RibbonBarPrivacyViewer.Items.AddRange(New DevComponents.DotNetBar.BaseItem() {Me.ItemContainer20, Me.ItemContainer23, Me.ItemContainer22})
@@ -5813,6 +5814,7 @@ Partial Class frmMain
         Me.TabControlPanel6.Controls.Add(Me.TabControlLeftPanel)
         Me.TabBookmarks.Name = "TabBookmarks"
         Me.TabBookmarks.Text = "Bookmarks"
+        Me.OpenFileDialog1.FileName = "OpenFileDialog1"
         Me.FlyoutMain.TargetControl = Me.GdViewer1
         Me.FlyoutPages.TargetControl = Me.ThumbPages2
         Me.tabMain.Name = "tabMain"
