@@ -159,7 +159,7 @@ Public Class ComposerJobTests
                            Drag(f.GdViewer1, 0.9F, 0.95F, 3.5F, 1.45F)
                            Dim box = CType(f.GdViewer1.GetAnnotationFromIdx(0), GdPicture14.Annotations.AnnotationRectangle)
                            Assert.Equal(Color.Black.ToArgb, box.FillColor.ToArgb)
-                           Application.DoEvents() ' the question comes before the test window's own dialog closer ticks
+                           AnswerYes.Add("would you like to make them permanent?")
                            CType(Field(f, "btnMergeAnnotation"), DevComponents.DotNetBar.ButtonItem).PerformClick()
                            Assert.Equal(0, f.GdViewer1.GetAnnotationCount)
                            Assert.DoesNotContain("123-45-6789", PdfText(f.GDcurrentPDF))
