@@ -268,7 +268,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub btnImportDocToPages_Click(sender As Object, e As EventArgs) Handles btnDocInsertBefore2.Click, btnDocInsertAfter2.Click, btnDocAddToEnd2.Click
+    Private Sub btnImportDocToPages_Click(sender As Object, e As EventArgs) Handles btnDocInsertBefore.Click, btnDocInsertAfter.Click, btnDocInsertBefore2.Click, btnDocInsertAfter2.Click, btnDocAddToEnd2.Click
         Try
             Dim intPages As Integer
             Dim strDocType = ""

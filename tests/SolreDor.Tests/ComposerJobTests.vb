@@ -166,6 +166,25 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
+    ''' <summary>With page 1 selected (a click on its thumbnail), insert after puts the new page second and insert before first.</summary>
+    <Fact>
+    Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
+        Dim dir As String = NewFolder()
+        Dim doc As String = MakePdf(Path.Combine(dir, "three.pdf"), "Page one", "Page two", "Page three")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, doc)
+                           For Each insert In {(f.btnDocInsertAfter, "After"), (f.btnDocInsertBefore, "Before")}
+                               For Each ev As String In {"OnMouseDown", "OnMouseUp"}
+                                   GetType(Control).GetMethod(ev, Flags).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, 30, 30, 0)})
+                               Next
+                               Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2)
+                               insert.Item1.PerformClick()
+                           Next
+                           Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
+                           Assert.Equal({"Before", "Page one", "After", "Page two", "Page three"}, pages)
+                       End Sub)
+    End Sub
+
     ''' <summary>The privacy patterns of the starter database reach the pattern search and the inspection.</summary>
     <Fact>
     Public Sub SSNPatternIsFoundByThePatternSearchAndTheInspection()
