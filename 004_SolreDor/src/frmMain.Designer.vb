@@ -2308,6 +2308,7 @@ Partial Class frmMain
         flp19.Controls.Add(Me.btnNewPatternCancel)
         flp19.Controls.Add(Me.Label3)
         flp19.Controls.Add(Me.ComboPatterns)
+        flp19.Controls.Add(Me.btnScriptDelete)
         flp19.Controls.Add(Me.btnNewRedactionPattern)
         Me.grpPrivacyPattern.Controls.Add(flp19)
         Me.grpPrivacyPattern.AutoSize = True
@@ -2365,7 +2366,6 @@ Partial Class frmMain
         flp20.Dock = DockStyle.Top
         flp20.AutoSize = True
         flp20.Controls.Add(Me.ButtonX7)
-        flp20.Controls.Add(Me.btnScriptDelete)
         Me.scTrainingSet.Panel1.Controls.Add(flp20)
         Me.treeGXResults.Dock = DockStyle.Fill
         Me.scTrainingSet.Panel2.Controls.Add(Me.treeGXResults)

@@ -207,6 +207,27 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
+    ''' <summary>A pattern saved on the ID Inspector tab is deleted with the button beside the pattern list.</summary>
+    <Fact>
+    Public Sub APatternSavedOnTheIDInspectorTabIsDeletedWithTheButtonBesideIt()
+        Dim name As String = "Pattern" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        WithMainWindow(Sub(f)
+                           f.RibbonTabSettings.PerformClick()
+                           f.TabSettingsIDInspector.PerformClick()
+                           f.btnNewPrivacyPattern.PerformClick()
+                           f.btnNewRedactionPattern.PerformClick()
+                           f.txtPrivacyName.Text = name
+                           f.txtPrivacyScript.Text = "\d{9}"
+                           f.btnPrivacySaveNewPattern.PerformClick()
+                           Assert.True(f.ComboPatterns.FindStringExact(name) >= 0)
+                           f.ComboPatterns.SelectedIndex = f.ComboPatterns.FindStringExact(name)
+                           Assert.Same(f.ComboPatterns.Parent, f.btnScriptDelete.Parent)
+                           Assert.True(f.TabSettingsIDInspector.AttachedControl.Contains(f.btnScriptDelete))
+                           f.btnScriptDelete.PerformClick()
+                           Assert.Equal(-1, f.ComboPatterns.FindStringExact(name))
+                       End Sub)
+    End Sub
+
     ''' <summary>
     ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode);
     ''' saving the splits is refused in restricted mode.
