@@ -5194,6 +5194,9 @@ Partial Class frmMain
         Me.LabelX16.Name = "LabelX16"
         Me.LabelX16.AutoSize = True
         Me.numSearchSize.Name = "numSearchSize"
+        Me.numSearchSize.Minimum = 1
+        Me.numSearchSize.Maximum = 1000
+        Me.numSearchSize.Value = 100
         Me.Node31.Name = "Node31"
         Me.Label11.Name = "Label11"
         Me.Label11.AutoSize = True

@@ -152,7 +152,7 @@ Public Class IndexProfileTests
 
     <Fact>
     Public Sub ASearchListsTheDocumentsIndexedWithAValue()
-        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), client As String = "Acme " & profile, found As String = ""
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), client As String = "Acme " & profile, found As New List(Of String)
         Try
             OnSta(Sub()
                       Using f As frmMain = OpenMainWindow()
@@ -162,13 +162,14 @@ Public Class IndexProfileTests
                               Assert.True(IndexToDB({"Client", "DocDate"}, {client, "01/02/2026"}, 2, "/tmp/" & profile & d & ".pdf", Guid.NewGuid.ToString))
                           Next
                           Assert.True(IndexToDB({"Client"}, {"Other " & profile}, 1, "/tmp/" & profile & "c.pdf", Guid.NewGuid.ToString))
-                          f.numSearchSize.Value = 10
-                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = client
-                          f.btnIndexingSearch1.PerformClick()
-                          found = f.TreeGXSearch.Nodes(0).Text
+                          For Each value As String In {client, "None " & profile}
+                              f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = value
+                              f.btnIndexingSearch1.PerformClick()
+                              found.Add(f.TreeGXSearch.Nodes(0).Text & ", " & f.TreeGXSearch.Nodes(0).Nodes.Count)
+                          Next
                       End Using
                   End Sub)
-            Assert.Equal("2 Results Of 2", found)
+            Assert.Equal({"2 Results Of 2, 2", "0 Results Of 0, 0"}, found)
         Finally
             IndexProps = index : DeleteProfile(profile)
         End Try
