@@ -333,6 +333,7 @@ NextField:
             Dim txtrecognized As String = ""
             Dim strBarcodeValues As String = ""
             Dim txtconfidence As String = ""
+            LoadIndexSettings()
             ' The page count is captured before the viewer is closed below.
             PrepareIndexData(selfields, ocrFields, enumIndexFields, strIndexfields, pagenum, mystrfile)
             mycount = GdViewerIndexing.PageCount

@@ -240,6 +240,7 @@ Public Class BatchJobTests
                                  AnswerYes.Add("reject")
                                  f.btnReject2.PerformClick()
                                  Assert.Empty(queue())
+                                 Assert.DoesNotContain(Shown, Function(m) m.Contains("PrepareIndexData") OrElse m.Contains("Object reference"))
                              End Using
                              Assert.Equal("Completed,Rejected", Statuses(name))
                              Assert.Equal({"first.png"}, Released(outFolder))
