@@ -159,10 +159,29 @@ Public Class ComposerJobTests
                            Drag(f.GdViewer1, 0.9F, 0.95F, 3.5F, 1.45F)
                            Dim box = CType(f.GdViewer1.GetAnnotationFromIdx(0), GdPicture14.Annotations.AnnotationRectangle)
                            Assert.Equal(Color.Black.ToArgb, box.FillColor.ToArgb)
-                           Application.DoEvents() ' the question comes before the test window's own dialog closer ticks
+                           AnswerYes.Add("would you like to make them permanent?")
                            CType(Field(f, "btnMergeAnnotation"), DevComponents.DotNetBar.ButtonItem).PerformClick()
                            Assert.Equal(0, f.GdViewer1.GetAnnotationCount)
                            Assert.DoesNotContain("123-45-6789", PdfText(f.GDcurrentPDF))
+                       End Sub)
+    End Sub
+
+    ''' <summary>With page 1 selected (a click on its thumbnail), insert after puts the new page second and insert before first.</summary>
+    <Fact>
+    Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
+        Dim dir As String = NewFolder()
+        Dim doc As String = MakePdf(Path.Combine(dir, "three.pdf"), "Page one", "Page two", "Page three")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, doc)
+                           For Each insert In {(f.btnDocInsertAfter, "After"), (f.btnDocInsertBefore, "Before")}
+                               For Each ev As String In {"OnMouseDown", "OnMouseUp"}
+                                   GetType(Control).GetMethod(ev, Flags).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, 30, 30, 0)})
+                               Next
+                               Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2)
+                               insert.Item1.PerformClick()
+                           Next
+                           Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
+                           Assert.Equal({"Before", "Page one", "After", "Page two", "Page three"}, pages)
                        End Sub)
     End Sub
 
@@ -217,6 +236,27 @@ Public Class ComposerJobTests
                            Dim text As String = PdfText(f.GDcurrentPDF)
                            Assert.DoesNotContain("123-45-6789", text)
                            Assert.DoesNotContain("987-65-4321", text)
+                       End Sub)
+    End Sub
+
+    ''' <summary>A pattern saved on the ID Inspector tab is deleted with the button beside the pattern list.</summary>
+    <Fact>
+    Public Sub APatternSavedOnTheIDInspectorTabIsDeletedWithTheButtonBesideIt()
+        Dim name As String = "Pattern" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        WithMainWindow(Sub(f)
+                           f.RibbonTabSettings.PerformClick()
+                           f.TabSettingsIDInspector.PerformClick()
+                           f.btnNewPrivacyPattern.PerformClick()
+                           f.btnNewRedactionPattern.PerformClick()
+                           f.txtPrivacyName.Text = name
+                           f.txtPrivacyScript.Text = "\d{9}"
+                           f.btnPrivacySaveNewPattern.PerformClick()
+                           Assert.True(f.ComboPatterns.FindStringExact(name) >= 0)
+                           f.ComboPatterns.SelectedIndex = f.ComboPatterns.FindStringExact(name)
+                           Assert.Same(f.ComboPatterns.Parent, f.btnScriptDelete.Parent)
+                           Assert.True(f.TabSettingsIDInspector.AttachedControl.Contains(f.btnScriptDelete))
+                           f.btnScriptDelete.PerformClick()
+                           Assert.Equal(-1, f.ComboPatterns.FindStringExact(name))
                        End Sub)
     End Sub
 
