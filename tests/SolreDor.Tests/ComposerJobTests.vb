@@ -48,19 +48,7 @@ Public Class ComposerJobTests
                     GetType(FolderBrowserDialog).GetField("selectedPath", Flags).SetValue(owner, Answer)
                     CType(GetType(FolderBrowserDialog).GetField("okButton", Flags).GetValue(owner), Button).PerformClick()
                 ElseIf TypeOf owner Is FileDialog Then
-                    ' Mono's file view makes the thumbnails of the folder's images on a thread that holds a lock while
-                    ' it waits for this thread; closing the dialog takes that lock: it is closed once the lock is free.
-                    Dim view As Object = GetType(FileDialog).GetField("mwfFileView", Flags).GetValue(owner)
-                    Dim maker As Object = view.GetType.GetField("thumbCreator", Flags).GetValue(view)
-                    Dim lock As Object = If(maker Is Nothing, New Object, maker.GetType.GetField("lockobject", Flags).GetValue(maker))
-                    If Threading.Monitor.TryEnter(lock) Then
-                        Try
-                            CType(GetType(FileDialog).GetField("fileNameComboBox", Flags).GetValue(owner), ComboBox).Text = Answer
-                            CType(GetType(FileDialog).GetField("openSaveButton", Flags).GetValue(owner), Button).PerformClick()
-                        Finally
-                            Threading.Monitor.Exit(lock)
-                        End Try
-                    End If
+                    OpenInFileDialog(f, Answer)
                 End If
             ElseIf f.GetType.Name = "MessageBoxForm" AndAlso f.Visible Then
                 f.DialogResult = DialogResult.Yes

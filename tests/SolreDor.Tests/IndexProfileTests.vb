@@ -47,15 +47,6 @@ Public Class IndexProfileTests
         editor.btnIndexAdd.PerformClick()
     End Sub
 
-    ''' <summary>The user picks a file in the open dialog when it shows.</summary>
-    Private Shared Sub PickFile(file As String)
-        DbJobTests.AnswerNext(Function(d) d.GetType.Name = "DialogForm",
-                              Sub(d)
-                                  d.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
-                                  d.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
-                              End Sub)
-    End Sub
-
     Private Shared Function FieldList() As String
         If Not LoadIndexSettings() Then Return ""
         Return String.Join(",", IndexDataSet.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("FieldName") & ":" & r("DataType")))

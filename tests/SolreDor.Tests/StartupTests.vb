@@ -74,6 +74,32 @@ Friend Module FormRun
         Return True
     End Function
 
+    ''' <summary>
+    ''' Types file into Mono's file dialog d and opens it. Mono's file view makes the thumbnails of the folder's
+    ''' images on a thread that holds a lock while it waits for this thread; closing the dialog takes that lock:
+    ''' while it is held nothing is done and the answer is False.
+    ''' </summary>
+    Friend Function OpenInFileDialog(d As Form, file As String) As Boolean
+        Const flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim owner As Object = d.GetType.GetField("owner", flags).GetValue(d)
+        Dim view As Object = GetType(FileDialog).GetField("mwfFileView", flags).GetValue(owner)
+        Dim maker As Object = view.GetType.GetField("thumbCreator", flags).GetValue(view)
+        Dim lock As Object = If(maker Is Nothing, New Object, maker.GetType.GetField("lockobject", flags).GetValue(maker))
+        If Not Monitor.TryEnter(lock) Then Return False
+        Try
+            CType(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(owner), ComboBox).Text = file
+            CType(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(owner), Button).PerformClick()
+        Finally
+            Monitor.Exit(lock)
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>The user picks file in the next file dialog (it opens in the folder last used, which may hold images).</summary>
+    Friend Sub PickFile(file As String)
+        DbJobTests.AnswerNext(Function(d) d.GetType.Name = "DialogForm" AndAlso d.Visible, Sub(d) If Not OpenInFileDialog(d, file) Then PickFile(file))
+    End Sub
+
     ''' <summary>The program's main window, shown (Form1_Load runs, the licence dialog is cancelled).</summary>
     Friend Function OpenMainWindow() As frmMain
         Dim f As New frmMain
