@@ -132,6 +132,7 @@ Partial Public Class frmMain
         If NewDocTypeName <> "" Then
             TabControlSettings.SelectedTab = TabSettingsFolders
             btnDocTypeSaveProfile.Text = "Save DocType"
+            btnSaveDocType.Tag = "Save"
             txtDocTypeFileName.Text = ""
             txtDocTypeFolderName.Text = ""
             txtDocTypeDestFolder.Text = ""
@@ -144,8 +145,11 @@ Partial Public Class frmMain
             chkShowAnchors.Checked = False
             txtOCRSettingsRegex.Text = ""
             chkSupressCSVColumns.Checked = False
-            chkMineForBarcodes.Checked = False
+            chkCreateSearchablePDF.Checked = False
+            chkMineForBarcodes.Checked = True
             chkTextMining.Checked = False
+            BC128.Checked = True
+            BarcodeMaxLength.Value = 255
             cmbWorkflows.SelectedIndex = -1
             ' Closes the preview of the previously selected document type so the new, empty type
             ' does not appear to own its pages.
