@@ -394,6 +394,7 @@ Partial Public Class clsWorkerThread
                                         Dim OutFile As String = System.IO.Path.Combine(Temp_Path(), myBatchItem.GUIID & ".pdf")
                                         ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
                                         If ReleaseFile(myBatchItem, OutFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                            DeleteSourceFile(myBatchItem)
                                             myBatchItem.Success = True
                                         End If
                                     End If
