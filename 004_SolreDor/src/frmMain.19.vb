@@ -47,6 +47,7 @@ Partial Public Class frmMain
         ' The stored frequency is used directly as a list index. It must lie within the combo's
         ' item range, or SelectedIndex throws ArgumentOutOfRangeException.
         chkSaveCSVFrequency.SelectedIndex = DocTypeProps.SaveCSVFrequency
+        chkAuditInfractions.Checked = DocTypeProps.AuditInfractions
 
         chkZone1.Tag = GetDataKey(DocTypeProps.MandatoryZones, 0, "|")
         chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 1, "|")

@@ -107,6 +107,7 @@ Partial Public Class frmMain
 
     Private Sub chkAuditInfractions_CheckedChanged(sender As Object, e As EventArgs) Handles chkAuditInfractions.CheckedChanged
         IRSession.AuditInfractions = chkAuditInfractions.Checked
+        DocTypeProps.AuditInfractions = chkAuditInfractions.Checked
     End Sub
 
     Private Sub btnIdentitySearch_Click(sender As Object, e As EventArgs) Handles btnIdentitySearch.Click
