@@ -53,9 +53,16 @@ Public Class BatchJobTests
         Return Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray
     End Function
 
+    ''' <summary>
+    ''' A doc type made with btnCreateNew and named from its Code 128 barcode releases each file once:
+    ''' the sources go, and the next poll finds nothing.
+    ''' </summary>
     <Fact>
-    Public Sub NewProfileWithUnsetTextsSavesEveryIniSection()
-        Dim name As String = "Save" & Guid.NewGuid.ToString("N").Substring(0, 8)
+    Public Sub NewProfileWithUnsetTextsSavesEveryIniSectionAndReleasesEachFileOnceUnderItsBarcode()
+        Dim name As String = "Save" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "one.png"), "R3C0001", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "two.png"), "R3C0002", "")
         Isolated({name}, Sub()
                              Using f As frmMain = OpenMainWindow()
                                  DbJobTests.AnswerNext(Function(d) d.GetType Is GetType(Form) AndAlso d.Controls.OfType(Of TextBox).Any,
@@ -64,9 +71,20 @@ Public Class BatchJobTests
                                                            d.AcceptButton.PerformClick()
                                                        End Sub)
                                  f.btnCreateNew.PerformClick()
-                                 f.txtDocTypeSourceFolder.Text = "/tmp/" & name & "/in"
-                                 f.txtDocTypeDestFolder.Text = "/tmp/" & name & "/out"
+                                 f.txtDocTypeSourceFolder.Text = inFolder
+                                 f.txtDocTypeDestFolder.Text = outFolder
+                                 f.txtDocTypeFileName.Text = "%bar1"
                                  f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnRefreshTree.PerformClick()
+                                 watch.btnStart.PerformClick()
+                                 Assert.True(WaitFor(Function() Released(outFolder).Length = 2 AndAlso Released(inFolder).Length = 0), Statuses(name))
+                                 Assert.Equal({"R3C0001.pdf", "R3C0002.pdf"}, Released(outFolder))
+                                 ' the next poll (stopped and started again) finds nothing to process
+                                 watch.btnStart.PerformClick()
+                                 watch.btnStart.PerformClick()
+                                 Assert.True(WaitFor(Function() watch.lstProcessLog.Items.Cast(Of String).Any(Function(l) l.EndsWith(name & ": No Files to Process"))))
+                                 Assert.Equal("Completed,Completed", Statuses(name))
                              End Using
                              Assert.DoesNotContain(Shown, Function(m) m.Contains("Savesettings"))
                              Dim ini As String = File.ReadAllText(DefaultiniFile)
@@ -243,6 +261,41 @@ Public Class BatchJobTests
                              End Using
                              Assert.Equal("Completed,Rejected", Statuses(name))
                              Assert.Equal({"first.png"}, Released(outFolder))
+                         End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A profile with the "Default" privacy workflow, Audit Infractions and send-to-QC ticked in the
+    ''' window puts each document into the QA queue (FileInfractions rows with status QC).
+    ''' </summary>
+    <Fact>
+    Public Sub AuditedPrivacyProfileSendsItsDocumentsToTheQAQueue()
+        Dim name As String = "Audit" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        Dim pages As Integer
+        For Each n As String In {"a", "b"}
+            WorkerJobTests.MakePage(Path.Combine(root, n & ".png"), "", "SSN 123-45-6789")
+            Assert.True(New clsWorkerThread(1).ConvertImage2PDF(Path.Combine(root, n & ".png"), Path.Combine(inFolder, name & n & ".pdf"), pages))
+        Next
+        Isolated({name}, Sub()
+                             MakeProfile(name, New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "Default"})
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 f.chkAuditInfractions.Checked = True
+                                 f.chkkAuditSendtoQC.Checked = True
+                                 f.txtQAFolder.Text = Path.Combine(root, "qa")
+                                 f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 Assert.True(WaitFor(Function() Statuses(name) = "QC,QC"), Statuses(name))
+                                 watch.btnStart.PerformClick()
+                                 f.mtQA.PerformClick()
+                                 Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
+                                 Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.StartsWith(name)).ToList
+                                 Assert.Equal({name & "a.pdf", name & "b.pdf"}, ours.Select(Function(n) n.Text).OrderBy(Function(t) t))
+                                 ' out of the queue again, so that later tests' windows do not open these
+                                 ours.ForEach(Sub(n) dbUpdateQCStatus(n.Tag, "Deleted", ""))
+                             End Using
                          End Sub)
     End Sub
 End Class
