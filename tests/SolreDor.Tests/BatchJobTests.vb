@@ -149,13 +149,7 @@ Public Class BatchJobTests
                                  "[" & b & "]", "SourceFolder=" & root & "/b/in", "DestFolder=" & root & "/b/out", "FileRenameString=%filename"})
         Isolated({a, b, "General"}, Sub()
                                         Using f As frmMain = OpenMainWindow()
-                                            ' the user picks the file in the open dialog
-                                            Dim part = Function(n As String) GetType(FileDialog).GetField(n, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f.OpenFileDialog1)
-                                            DbJobTests.AnswerNext(Function(d) d Is part("form") AndAlso d.Visible,
-                                                                  Sub(d)
-                                                                      CType(part("fileNameComboBox"), ComboBox).Text = ini
-                                                                      CType(part("openSaveButton"), Button).PerformClick()
-                                                                  End Sub)
+                                            PickFile(ini)
                                             f.btnLoadDTC.PerformClick()
                                         End Using
                                         Assert.DoesNotContain(Shown, Function(m) m.Contains("Object reference"))

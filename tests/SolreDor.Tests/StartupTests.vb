@@ -22,6 +22,8 @@ Friend Module FormRun
         Dim session = IRSession, mining = MiningProps, barcodes = DocTypeProps, ocr = OCRSettings, pdf = PDFSettings
         Dim auditConn As String = strPrivacyAuditConn, auditMain As String = strAuditConn, settingsDB As String = SettingDatabaseFile, settingsConn As String = indexConnString, service As Boolean = RunningAsService
         Before = Application.OpenForms.Cast(Of Form).ToList
+        ' Mono's file dialog opens in the folder last used, else on the Desktop: a user's machine has one
+        Directory.CreateDirectory(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory))
         Dim t As New Thread(Sub()
                                 Dim answer As New Windows.Forms.Timer With {.Interval = 100}
                                 AddHandler answer.Tick, AddressOf AnswerDialogs
