@@ -29,6 +29,7 @@ Partial Public Class clsWorkerThread
             Try
                 'Load Mining Data
                 MiningProps(_ThreadId) = MiningPropsArray(myBatchItem.ProfileIndex)
+                MiningProps(_ThreadId).DestinationFolder = myBatchItem.outPath
                 ' SplitCount restarts at 1 for each item.
                 MiningProps(_ThreadId).SplitCount = 1
 

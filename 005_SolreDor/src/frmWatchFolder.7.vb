@@ -282,7 +282,7 @@ Partial Public Class frmWatchFolder
                 ' The file list is built once, before any worker starts. FileCount becomes the
                 ' progress maximum and the value CleanUpThreads compares against to decide whether
                 ' the batch finished.
-                clsWorkerThread.CollectFiles(txtSourceFolder.Text, txtDestFolder.Text, 1, chkRecursive.Checked, False)
+                clsWorkerThread.CollectFiles(txtSourceFolder.Text, txtDestFolder.Text, MiningPropsArray(0).DocumentType, 0, chkRecursive.Checked)
                 FileCount = clsWorkerThread.files.Count
             Catch oExcept As Exception
                 MsgBox("An exception occured while building a list to process, the error was : " & oExcept.Message, MsgBoxStyle.Exclamation, "Program Error")
@@ -420,6 +420,9 @@ Partial Public Class frmWatchFolder
         End SyncLock
     End Sub
     Public Sub UIUpdateFinish(ByVal ThreadID As Integer, ByVal strText As String)
+        ' A manual batch's worker (the button reads "Stop" or "Please Wait") is cleaned up. The
+        ' watch path sets "Start Batch" before its workers start.
+        If btnStartThreads.Text <> "Start Batch" Then CleanUpThreads(ThreadID, strText)
         SyncLock (clsWorkerThread.SyncLockObj)
             ''Enterprise Quantity
             If (ThreadID = 1 And (cboMaxProcesses.SelectedIndex = 0 Or ModCCP.IRSession.ProcessFolder = True)) Then

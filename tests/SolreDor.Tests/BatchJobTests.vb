@@ -90,6 +90,8 @@ Public Class BatchJobTests
                                  ' the first round comes 6 s after the press
                                  Assert.True(WaitFor(Function() Statuses(name) = "Completed,Completed"), Statuses(name))
                                  Assert.Equal({"code.pdf", "plain.pdf"}, Released(outFolder))
+                                 ' the worker's finish notice re-arms the watch (and no worker runs on into the next test)
+                                 Assert.True(WaitFor(Function() watch.lblStartTitle.Text = "Waiting"))
                                  watch.btnStart.PerformClick()
                                  Assert.Equal("stopped", watch.btnStart.Tag)
                                  Assert.False(watch.TimerWatch.Enabled)
@@ -97,7 +99,10 @@ Public Class BatchJobTests
                          End Sub)
     End Sub
 
-    ''' <summary>The manual batch runs the files of its folder under the profile of slot 0, which Start loads.</summary>
+    ''' <summary>
+    ''' The manual batch runs the files of its folder under the profile of slot 0, which Start loads, into
+    ''' its own destination folder (not the profile's), and ends with the button back and "Batch Complete".
+    ''' </summary>
     <Fact>
     Public Sub ManualBatchProcessesEveryFileAndDualStaysTheEnterpriseEditions()
         Dim name As String = "Batch" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
@@ -105,7 +110,7 @@ Public Class BatchJobTests
         WorkerJobTests.MakePage(Path.Combine(inFolder, "one.png"), "", "One")
         WorkerJobTests.MakePage(Path.Combine(inFolder, "two.png"), "", "Two")
         Isolated({name}, Sub()
-                             MakeProfile(name, New MiningDef With {.SourceFolder = Path.Combine(root, "watched"), .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                             MakeProfile(name, New MiningDef With {.SourceFolder = Path.Combine(root, "watched"), .DestinationFolder = Path.Combine(root, "profileout"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
                              Using f As frmMain = OpenMainWindow()
                                  Dim watch As frmWatchFolder = WatchScreen(f)
                                  watch.btnStart.PerformClick()
@@ -119,6 +124,12 @@ Public Class BatchJobTests
                                  Assert.Equal(1, watch.lstThreads.Items.Count)
                                  Assert.True(WaitFor(Function() Released(outFolder).Length = 2), String.Join(",", Released(outFolder)))
                                  Assert.Equal({"one.pdf", "two.pdf"}, Released(outFolder))
+                                 Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("Batch Complete"))), String.Join(" / ", Shown))
+                                 Assert.Equal("Start Batch", watch.btnStartThreads.Text)
+                                 Assert.Empty(watch.lstThreads.Items)
+                                 watch.txtSourceFolder.Text = ""
+                                 watch.btnStartThreads.PerformClick()
+                                 Assert.Contains("message box: There must be a source path", Shown)
                              End Using
                          End Sub)
     End Sub
@@ -232,6 +243,7 @@ Public Class BatchJobTests
                                  Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
                                  Dim queue = Function() tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.EndsWith("(" & name & ")")).ToList
                                  Assert.True(WaitFor(Function() queue().Count = 2), Statuses(name))
+                                 Assert.True(WaitFor(Function() watch.lblStartTitle.Text = "Waiting"))
                                  watch.btnStart.PerformClick()
                                  Assert.Equal({"first.png", "second.png"}, Released(qa))
                                  tree.SelectedNode = queue().First(Function(n) n.Text.StartsWith("first"))
