@@ -491,7 +491,7 @@ Partial Public Class clsWorkerThread
     ''' Looks up the cloud connection named by the destination key and returns False if it is not
     ''' found. Exceptions from the storage calls are not caught here.
     ''' </summary>
-    Private Function CreateCloudDirectory(InDest As String, NewFolder As String) As Boolean
+    Private Function CreateCloudDirectory(InDest As String, NewFolder As String, inFile As String, inKey As String) As Boolean
 
         Dim AccessKey As String = ""
         Dim SecretKey As String = ""
@@ -521,6 +521,10 @@ Partial Public Class clsWorkerThread
                 ' folder marker.
                 amazons31.CreateObject((NewFolder & "/"))
                 amazons31.CreateObject((NewFolder & "/"))
+                ' The released file goes under its key; LocalFile is emptied again for the next marker.
+                amazons31.LocalFile = inFile
+                amazons31.CreateObject(inKey.Replace("\", "/"))
+                amazons31.LocalFile = ""
 
 
             ' SharePoint only stores the connection in the session and creates no folder here. The

@@ -96,7 +96,7 @@ Partial Public Class clsWorkerThread
 
             If MiningProps(_ThreadId).DestinationFolder.StartsWith("CloudService:") Then
                 NotifyProgress("Saving file " & Path.GetFileName(outDestPath) & " to " & MiningProps(_ThreadId).DestinationFolder)
-                If CreateCloudDirectory(MiningProps(_ThreadId).DestinationFolder, tmpStr) Then
+                If CreateCloudDirectory(MiningProps(_ThreadId).DestinationFolder, tmpStr, infile, outDestPath) Then
                     Return True
                 Else
                     NotifyError("    failed creating cloud folder To the cloud")

@@ -81,6 +81,10 @@ Public Class CloudJobTests
 #Enable Warning BC40008
 
             Assert.Contains("<Key>Batch7/</Key>", web.DownloadString(url & "/release?list-type=2"))
+            ' the released document itself lies under the folder: read back through the library, it is a PDF
+            Dim back As New nsoftware.CloudStorage.Amazons3 With {.AccessKey = "AKIDEXAMPLE", .SecretKey = "secret", .Bucket = "release", .LocalFile = Path.Combine(src, "back.pdf")}
+            back.GetObject("Batch7/scan.pdf")
+            Assert.StartsWith("%PDF", File.ReadAllText(back.LocalFile))
         Finally
             Environment.SetEnvironmentVariable("CloudStorageS3URL", Nothing)
             moto.Kill()
