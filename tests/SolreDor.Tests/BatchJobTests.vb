@@ -301,7 +301,10 @@ Public Class BatchJobTests
                                  Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.StartsWith(name)).ToList
                                  Assert.Equal({name & "a.pdf", name & "b.pdf"}, ours.Select(Function(n) n.Text).OrderBy(Function(t) t))
                                  ' out of the queue again, so that later tests' windows do not open these
-                                 ours.ForEach(Sub(n) dbUpdateQCStatus(n.Tag, "Deleted", ""))
+                                 For Each n In ours
+                                     dbUpdateQCStatus(n.Tag, "Deleted", "")
+                                     dbUpdateDocumentStatus(n.Tag, "Deleted", "", 0)
+                                 Next
                              End Using
                          End Sub)
     End Sub
