@@ -100,6 +100,8 @@ Public Class FormHandlerTests
                       f.btnWorkflowClearReleases.PerformClick()
                       Dim rows As DataSet = getDataSet("SELECT Status FROM FileInfractions WHERE UniqueID='" & id & "'", strPrivacyAuditConn, IRSession.AuditDBType)
                       Assert.Equal("QC", rows.Tables(0).Rows(0)("Status").ToString)
+                      ' out of the queue again: a later window's start opens the first QC row
+                      dbUpdateQCStatus(id, "Deleted", "")
                   End Using
               End Sub)
     End Sub
