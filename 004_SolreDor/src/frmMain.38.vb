@@ -332,11 +332,14 @@ Partial Public Class frmMain
             End If
             ' Destfolder now holds the full target file path, not the folder.
             Destfolder = Destfolder & "\" & Path.GetFileName(CurrentDoc.OriginalFile)
-            ' A file with the same name already at the destination is replaced.
-            If File.Exists(Destfolder) Then
-                File.Delete(Destfolder)
+            ' A file with the same name already at the destination is replaced. A document that
+            ' the worker already saved there is released where it stands.
+            If Destfolder <> CurrentDoc.OriginalFile Then
+                If File.Exists(Destfolder) Then
+                    File.Delete(Destfolder)
+                End If
+                File.Copy(CurrentDoc.OriginalFile, Destfolder)
             End If
-            File.Copy(CurrentDoc.OriginalFile, Destfolder)
 
 
             ' The destination path and Completed status are recorded only after the copy succeeds;
@@ -371,7 +374,7 @@ Partial Public Class frmMain
             End If
             ' The working file is deleted only when the copy exists at the destination, so a
             ' document is never left with no copy.
-            If File.Exists(Destfolder) Then
+            If File.Exists(Destfolder) And strCurrentFile <> Destfolder Then
                 File.Delete(strCurrentFile)
             End If
         Catch ex As Exception

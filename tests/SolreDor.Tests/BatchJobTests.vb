@@ -273,7 +273,8 @@ Public Class BatchJobTests
 
     ''' <summary>
     ''' A profile with the "Default" privacy workflow, Audit Infractions and send-to-QC ticked in the
-    ''' window puts each document into the QA queue (FileInfractions rows with status QC).
+    ''' window puts each document into the QA queue (FileInfractions rows with status QC), where one is
+    ''' released and one rejected.
     ''' </summary>
     <Fact>
     Public Sub AuditedPrivacyProfileSendsItsDocumentsToTheQAQueue()
@@ -300,6 +301,14 @@ Public Class BatchJobTests
                                  Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
                                  Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.StartsWith(name)).ToList
                                  Assert.Equal({name & "a.pdf", name & "b.pdf"}, ours.Select(Function(n) n.Text).OrderBy(Function(t) t))
+                                 ' the queue opened its first document; it is released where the worker saved it, then the next one is rejected
+                                 Assert.Equal(name & "a.pdf", tree.SelectedNode.Text)
+                                 f.btnQCRelease.PerformClick()
+                                 Assert.Equal(name & "b.pdf", tree.SelectedNode.Text)
+                                 AnswerYes.Add("reject")
+                                 f.btnReject2.PerformClick()
+                                 Assert.Equal("Completed,Rejected", Statuses(name))
+                                 Assert.Contains(name & "a.pdf", Released(outFolder))
                                  ' out of the queue again, so that later tests' windows do not open these
                                  For Each n In ours
                                      dbUpdateQCStatus(n.Tag, "Deleted", "")
