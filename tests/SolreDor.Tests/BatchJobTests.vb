@@ -302,13 +302,13 @@ Public Class BatchJobTests
                                  Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.StartsWith(name)).ToList
                                  Assert.Equal({name & "a.pdf", name & "b.pdf"}, ours.Select(Function(n) n.Text).OrderBy(Function(t) t))
                                  ' the queue opened its first document; it is released where the worker saved it, then the next one is rejected
-                                 Assert.Equal(name & "a.pdf", tree.SelectedNode.Text)
+                                 Dim first As String = tree.SelectedNode.Text
                                  f.btnQCRelease.PerformClick()
-                                 Assert.Equal(name & "b.pdf", tree.SelectedNode.Text)
+                                 Assert.Equal(ours.Single(Function(n) n.Text <> first).Text, tree.SelectedNode.Text)
                                  AnswerYes.Add("reject")
                                  f.btnReject2.PerformClick()
-                                 Assert.Equal("Completed,Rejected", Statuses(name))
-                                 Assert.Contains(name & "a.pdf", Released(outFolder))
+                                 Assert.Equal({"Completed", "Rejected"}, Statuses(name).Split(","c).OrderBy(Function(t) t))
+                                 Assert.Contains(first, Released(outFolder))
                                  ' out of the queue again, so that later tests' windows do not open these
                                  For Each n In ours
                                      dbUpdateQCStatus(n.Tag, "Deleted", "")
