@@ -96,6 +96,8 @@ namespace DevComponents.DotNetBar.Controls
     public static class DesktopAlert
     {
         public static bool PlaySound { get; set; } = true;
+        // Mono's sound player loops for ever on a thread-pool thread when no playback device opens: the alert sounds only where one exists.
+        static readonly bool canPlay = Environment.OSVersion.Platform == PlatformID.Win32NT || (System.IO.Directory.Exists("/dev/snd") && System.IO.Directory.GetFiles("/dev/snd", "pcm*p").Length > 0);
         static Color ColorOf(eDesktopAlertColor c) =>
             c == eDesktopAlertColor.Default || c == eDesktopAlertColor.NoChange ? Color.Empty
             : c == eDesktopAlertColor.Office2016Blue || c == eDesktopAlertColor.Blue2 ? Color.SteelBlue : Color.FromName(c.ToString());
@@ -106,7 +108,7 @@ namespace DevComponents.DotNetBar.Controls
         {
             var w = new DesktopAlertWindow(text, ColorOf(alertColor), autoCloseTimeOut * 1000) ;
             if (alertClickAction != null) w.Click += (s, e) => { alertClickAction(alertId); w.Close(); };
-            if (PlaySound) System.Media.SystemSounds.Asterisk.Play();
+            if (PlaySound && canPlay) System.Media.SystemSounds.Asterisk.Play();
             int p = (int)position;
             w.Location = TransientMessageWindow.Place(Screen.PrimaryScreen.WorkingArea, w.Size, p % 3, p / 3);
             w.Show();
