@@ -1,14 +1,12 @@
 // Stand-in for the image half of the system clipboard, which Mono's X11 clipboard does not carry: the
 // program hands GdPicture images over through the clipboard (CopyToClipboard, then Clipboard.GetImage).
 // It sits in the global namespace, so the program's unqualified Clipboard binds to it before its
-// System.Windows.Forms import; images stay in this process, text goes on to the real clipboard and is kept
-// here too: GetText gives back the text this process set (Mono's X11 read of its own selection can block).
+// System.Windows.Forms import; images stay in this process, text goes on to the real clipboard.
 using System.Drawing;
 
 public static class Clipboard
 {
     static Image image;
-    static string text;
 
     public static void SetImage(Image img)
     {
@@ -22,18 +20,9 @@ public static class Clipboard
 
     public static void Clear()
     {
-        lock (typeof(Clipboard)) { image?.Dispose(); image = null; text = null; }
+        lock (typeof(Clipboard)) { image?.Dispose(); image = null; }
         System.Windows.Forms.Clipboard.Clear();
     }
 
-    public static void SetText(string value)
-    {
-        lock (typeof(Clipboard)) text = value;
-        System.Windows.Forms.Clipboard.SetText(value);
-    }
-
-    public static string GetText()
-    {
-        lock (typeof(Clipboard)) return text ?? System.Windows.Forms.Clipboard.GetText();
-    }
+    public static void SetText(string text) => System.Windows.Forms.Clipboard.SetText(text);
 }

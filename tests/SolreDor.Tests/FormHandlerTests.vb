@@ -77,7 +77,7 @@ Public Class FormHandlerTests
                       f.lstSearchResults.Items(0).Selected = True
                       Assert.Equal(3, f.GdViewer1.CurrentPage)
                       f.btnPrivacyExport.PerformClick()
-                      Dim report As String = Clipboard.GetText()
+                      Dim report As String = System.Windows.Forms.Clipboard.GetText()
                       Assert.Contains("Suspect SSN Found", report)
                       Assert.Contains("'4111 1111 1111 1111',1,2", report)
                       Dim zoom As Single = f.treeGXResults.Zoom
