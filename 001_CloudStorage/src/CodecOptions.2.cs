@@ -2,7 +2,14 @@ namespace CloudStorage
 {
 	internal sealed partial class CodecOptions : IConnectionSettings
 	{
-		internal void InitializeTables()
+		// The tables are shared by every instance, so they are built once: rebuilding them for each new
+		// instance cleared them under decoders running on other threads.
+		static CodecOptions()
+		{
+			InitializeTables();
+		}
+
+		internal static void InitializeTables()
 		{
 			const string base64Chars = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789+/";
 			const string base32Chars = "ABCDEFGHIJKLMNOPQRSTUVWXYZ234567";

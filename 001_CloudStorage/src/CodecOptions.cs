@@ -124,7 +124,6 @@ namespace CloudStorage
             Buffers[1] = new byte[100];
             this.LineBuffer = new byte[63];
             CurrentBuffer = Buffers[BufferIndex];
-            this.InitializeTables();
             this.SetPassthroughChars("*");
         }
 

@@ -37,5 +37,25 @@ namespace CloudStorage.Tests {
         if (format == 0) File.Delete(file);
       }
     }
+
+    // Base64 (1) decodes while other threads make codecs, as each HTTP request does.
+    [Fact]
+    public void DecodingIsUndisturbedByCodecsMadeOnOtherThreads() {
+      string text = Text(true);
+      bool stop = false;
+      var maker = new System.Threading.Thread(() => { while (!System.Threading.Volatile.Read(ref stop)) new CodecOptions(null, null); });
+      maker.Start();
+      try {
+        for (int i = 0; i < 500; i++) {
+          var codec = new CodecOptions(null, null);
+          codec.SetFormatCode(1);
+          codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
+          codec.RunMode(2);
+          codec.SetInputBytes(codec.GetInputBytes());
+          codec.RunMode(1);
+          Assert.Equal(text, Encoding.UTF8.GetString(codec.GetOutputBytes()));
+        }
+      } finally { System.Threading.Volatile.Write(ref stop, true); maker.Join(); }
+    }
   }
 }
