@@ -90,13 +90,15 @@ Partial Public Class clsWorkerThread
             Else
                 outDestPath = tFolder & FileExtension
 
-                outDestPath = MiningProps(_ThreadId).DestinationFolder & "\" & outDestPath
+                If Not MiningProps(_ThreadId).DestinationFolder.ToLower.Contains("cloudservice:") Then outDestPath = MiningProps(_ThreadId).DestinationFolder & "\" & outDestPath
             End If
             '--------Manage if this file needs to go to DocsInTheCloud----------'
 
             If MiningProps(_ThreadId).DestinationFolder.StartsWith("CloudService:") Then
                 NotifyProgress("Saving file " & Path.GetFileName(outDestPath) & " to " & MiningProps(_ThreadId).DestinationFolder)
                 If CreateCloudDirectory(MiningProps(_ThreadId).DestinationFolder, tmpStr, infile, outDestPath) Then
+                    inDoc.LastSteps &= "Released,"
+                    dbUpdateDocumentStatus(inDoc.GUIID, "Completed", "", inDoc.PageCount)
                     Return True
                 Else
                     NotifyError("    failed creating cloud folder To the cloud")

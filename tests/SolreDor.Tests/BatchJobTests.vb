@@ -13,7 +13,7 @@ Public Class BatchJobTests
     ''' Runs body on the UI thread with a settings DB of its own (so only this test's profiles are
     ''' watched) and audits to MariaDB; the program's INI and the profile INIs are removed after.
     ''' </summary>
-    Private Shared Sub Isolated(profiles As String(), body As Action)
+    Friend Shared Sub Isolated(profiles As String(), body As Action)
         ' a fresh settings file where the main window's load looks for it (frmMain.4), the one in use kept aside
         Dim conn As String = indexConnString, ini As String = DefaultiniFile, db As String = App_Path() & "EldaDorComposer.mdb"
         If File.Exists(db) Then File.Move(db, db & ".kept")
@@ -32,18 +32,18 @@ Public Class BatchJobTests
         End Try
     End Sub
 
-    Private Shared Sub MakeProfile(name As String, props As MiningDef)
+    Friend Shared Sub MakeProfile(name As String, props As MiningDef)
         If props.Fields Is Nothing Then ReDim props.Fields(10)
         Assert.True(DBCreateProfileSettings(name, "", props))
     End Sub
 
-    Private Shared Function WatchScreen(f As frmMain) As frmWatchFolder
+    Friend Shared Function WatchScreen(f As frmMain) As frmWatchFolder
         f.TabItemWatching.PerformClick()
         Return f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
     End Function
 
     ''' <summary>The statuses of a profile's DocsProcessed rows, in order.</summary>
-    Private Shared Function Statuses(profile As String) As String
+    Friend Shared Function Statuses(profile As String) As String
         Dim rows As DataSet = getDataSet("SELECT ProfileName, Status FROM DocsProcessed ORDER BY ID", strPrivacyAuditConn, "mySQL")
         Return String.Join(",", rows.Tables(0).Rows.Cast(Of DataRow).Where(Function(r) r(0).ToString = profile).Select(Function(r) r(1).ToString))
     End Function

@@ -30,60 +30,50 @@ Public Class CloudJobTests
             Dim cloudName As String = "S3-" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
             Dim buckets As New List(Of String)
-            Dim authText As String = ""
-            Dim saved As DialogResult
-            Dim err As Exception = Nothing
-            Dim sta As New Thread(Sub()
-                                      Try
-                                          Using f As New frmCloudStorage("Add", "", "", "", "", "", "", "")
-                                              f.Show()
-                                              f.cmbCloudType.SelectedItem = f.ComboItemAmazon
-                                              f.cmbCloudIOType.SelectedItem = f.ComboItemDest
-                                              f.txtCloudStorageName.Text = cloudName
-                                              f.txtCloud1.Text = "AKIDEXAMPLE"
-                                              f.txtCloud2.Text = "secret"
-                                              f.txtCloud3.Text = "release"
-                                              f.btnAuthenticateCloud.PerformClick()
-                                              For Each b In f.cmbAWSBuckets.Items
-                                                  buckets.Add(b.ToString)
-                                              Next
-                                              authText = f.lblAuthResponse.Text
-                                              f.btnSave.PerformClick()
-                                              saved = f.DialogResult
-                                          End Using
-                                      Catch ex As Exception
-                                          err = ex
-                                      End Try
-                                  End Sub)
-            sta.SetApartmentState(ApartmentState.STA)
-            sta.Start()
-            sta.Join()
-            If err IsNot Nothing Then Throw err
+            Dim src As String = Path.Combine(Path.GetTempPath(), cloudName)
+            ' two profiles whose destination is the saved connection, one with a folder string and one without, watched from the main window
+            BatchJobTests.Isolated({cloudName, cloudName & "T"},
+                                   Sub()
+                                       Using f As New frmCloudStorage("Add", "", "", "", "", "", "", "")
+                                           f.Show()
+                                           f.cmbCloudType.SelectedItem = f.ComboItemAmazon
+                                           f.cmbCloudIOType.SelectedItem = f.ComboItemDest
+                                           f.txtCloudStorageName.Text = cloudName
+                                           f.txtCloud1.Text = "AKIDEXAMPLE"
+                                           f.txtCloud2.Text = "secret"
+                                           f.txtCloud3.Text = "release"
+                                           f.btnAuthenticateCloud.PerformClick()
+                                           For Each b In f.cmbAWSBuckets.Items
+                                               buckets.Add(b.ToString)
+                                           Next
+                                           Assert.Equal("Amazon S3 Authenticated", f.lblAuthResponse.Text)
+                                           f.btnSave.PerformClick()
+                                           Assert.Equal(DialogResult.OK, f.DialogResult)
+                                       End Using
+                                       For Each folder As String In {"Batch7", ""}
+                                           Directory.CreateDirectory(src & folder)
+                                           Using bmp As New Bitmap(200, 100)
+                                               bmp.Save(Path.Combine(src & folder, "scan.tif"), Imaging.ImageFormat.Tiff)
+                                           End Using
+                                           BatchJobTests.MakeProfile(cloudName & If(folder = "", "T", ""), New MiningDef With {.SourceFolder = src & folder, .DestinationFolder = "CloudService:" & cloudName, .FolderString = folder, .FileRenameString = "%filename", .WorkflowName = ""})
+                                       Next
+                                       Using f As frmMain = OpenMainWindow()
+                                           Dim watch As frmWatchFolder = BatchJobTests.WatchScreen(f)
+                                           watch.btnStart.PerformClick()
+                                           Assert.True(WaitFor(Function() BatchJobTests.Statuses(cloudName) & BatchJobTests.Statuses(cloudName & "T") = "CompletedCompleted"), BatchJobTests.Statuses(cloudName & "T"))
+                                           Assert.True(WaitFor(Function() watch.lblStartTitle.Text = "Waiting"))
+                                           watch.btnStart.PerformClick()
+                                       End Using
+                                   End Sub)
             buckets.Sort()
             Assert.Equal(New String() {"archive", "release"}, buckets.ToArray)
-            Assert.Equal("Amazon S3 Authenticated", authText)
-            Assert.Equal(DialogResult.OK, saved)
-
-            ' A profile whose destination is the saved connection, as frmWatchFolder loads and collects it.
-            Dim src As String = Path.Combine(Path.GetTempPath(), cloudName)
-            Directory.CreateDirectory(src)
-            Using bmp As New Bitmap(200, 100)
-                bmp.Save(Path.Combine(src, "scan.tif"), Imaging.ImageFormat.Tiff)
-            End Using
-            Dim props As New MiningDef With {.SourceFolder = src, .DestinationFolder = "CloudService:" & cloudName, .FolderString = "Batch7", .FileRenameString = "%filename"}
-            Assert.True(DBCreateProfileSettings(cloudName, "", props))
-            ReDim MiningPropsArray(1).Fields(10)
-            Assert.True(LoadProfileDBSettings(cloudName, MiningPropsArray(1)))
-            ProcessPropsArray(1) = LoadProcessingSettings(cloudName)
-            clsWorkerThread.CollectFiles(src, props.DestinationFolder, cloudName, 1)
-#Disable Warning BC40008
-            Call New clsWorkerThread(1).ProcessBatch()
-#Enable Warning BC40008
 
             Assert.Contains("<Key>Batch7/</Key>", web.DownloadString(url & "/release?list-type=2"))
-            ' the released document itself lies under the folder: read back through the library, it is a PDF
+            ' the released documents lie under the folder and, without one, at the bucket's top: read back through the library, they are PDFs
             Dim back As New nsoftware.CloudStorage.Amazons3 With {.AccessKey = "AKIDEXAMPLE", .SecretKey = "secret", .Bucket = "release", .LocalFile = Path.Combine(src, "back.pdf")}
             back.GetObject("Batch7/scan.pdf")
+            Assert.StartsWith("%PDF", File.ReadAllText(back.LocalFile))
+            back.GetObject("scan.pdf")
             Assert.StartsWith("%PDF", File.ReadAllText(back.LocalFile))
         Finally
             Environment.SetEnvironmentVariable("CloudStorageS3URL", Nothing)
