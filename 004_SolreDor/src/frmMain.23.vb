@@ -268,7 +268,7 @@ Partial Public Class frmMain
         End Try
     End Sub
 
-    Private Sub btnImportDocToPages_Click(sender As Object, e As EventArgs) Handles btnDocInsertBefore.Click, btnDocInsertAfter.Click, btnDocInsertBefore2.Click, btnDocInsertAfter2.Click, btnDocAddToEnd2.Click
+    Private Sub btnImportDocToPages_Click(sender As Object, e As EventArgs) Handles btnDocInsertBefore.Click, btnDocInsertAfter.Click, btnDocInsertBefore2.Click, btnDocInsertAfter2.Click, btnDocAddToEnd2.Click, btnDocAddToENd.Click
         Try
             Dim intPages As Integer
             Dim strDocType = ""
@@ -331,10 +331,10 @@ Partial Public Class frmMain
                 End Select
                 ' Before inserts at the selected page and after inserts at the next one. Otherwise
                 ' 0 is passed, which LoadFiletoPages treats as appending at the end.
-                If sender Is btnDocInsertBefore Then
+                If sender Is btnDocInsertBefore OrElse sender Is btnDocInsertBefore2 Then
                     LoadFiletoPages(strFilename, strDocType, selectedPage)
                     AddNewTreeItem(strFilename, strDocType)
-                ElseIf sender Is btnDocInsertAfter Then
+                ElseIf sender Is btnDocInsertAfter OrElse sender Is btnDocInsertAfter2 Then
                     LoadFiletoPages(strFilename, strDocType, selectedPage + 1)
                     AddNewTreeItem(strFilename, strDocType)
                 Else

@@ -191,7 +191,9 @@ Partial Public Class frmMain
 
         If IRSession.isPrivacy Then
             '' load workflows for this customer
+            ModDB.dbGetPrivacyTypes(cmbPrivacyWorkflow)
             ModDB.dbGetPrivacyTypes(cmbWorkflows)
+            cmbPrivacyWorkflow.Text = "Default"
             ''load regex for this customer
             ModDB.dbGetPrivacyStrings(comboRegex, "Default")
             ModDB.dbBuildPrivacyUI(gboxIDentitySettings, "Default")

@@ -3901,12 +3901,6 @@ Partial Class frmMain
         Me.gboxPrivacyWorkflow.MinimumSize = New Size(160, 40)
         Me.cmbPrivacyWorkflow.Name = "cmbPrivacyWorkflow"
         Me.cmbPrivacyWorkflow.Size = New Size(200, 21)
-        Me.cmbPrivacyWorkflow.Items.AddRange(New Object() {Me.ComboItem11, Me.ComboItem12, Me.ComboItem13, Me.ComboItem14, Me.ComboItem15})
-        Me.ComboItem11.Text = "ComboItem11"
-        Me.ComboItem12.Text = "ComboItem12"
-        Me.ComboItem13.Text = "ComboItem13"
-        Me.ComboItem14.Text = "ComboItem14"
-        Me.ComboItem15.Text = "ComboItem15"
         Me.cmbPrivacyMasking.Name = "cmbPrivacyMasking"
         Me.cmbPrivacyMasking.Size = New Size(200, 21)
         Me.cmbPrivacyMasking.Items.AddRange(New Object() {Me.ComboBlackout, Me.ComboWhiteout, Me.ComboHighlight})

@@ -154,22 +154,30 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
-    ''' <summary>With page 1 selected (a click on its thumbnail), insert after puts the new page second and insert before first.</summary>
+    ''' <summary>
+    ''' With page 2 of three selected (a click on its thumbnail), insert after 2 puts the new page after it, insert
+    ''' before 2 before it and add to end at the end; with page 1 selected, insert after puts the new page second
+    ''' and insert before first.
+    ''' </summary>
     <Fact>
     Public Sub InsertBeforeAndAfterPutTheNewPagesAtTheSelectedPage()
         Dim dir As String = NewFolder()
         Dim doc As String = MakePdf(Path.Combine(dir, "three.pdf"), "Page one", "Page two", "Page three")
         WithMainWindow(Sub(f)
                            OpenFile(f, doc)
-                           For Each insert In {(f.btnDocInsertAfter, "After"), (f.btnDocInsertBefore, "Before")}
+                           Dim s As Size = f.ThumbPages2.ThumbnailSize, cols As Integer = Math.Max(1, (f.ThumbPages2.ClientSize.Width - 4) \ (s.Width + 12))
+                           For Each insert In {(f.btnDocInsertAfter2, "After2", 1), (f.btnDocInsertBefore2, "Before2", 1), (f.btnDocAddToENd, "End", 1), (f.btnDocInsertAfter, "After", 0), (f.btnDocInsertBefore, "Before", 0)}
+                               ' thumbnails stand in rows that fill the panel's width
+                               Dim at As Point = New Point(30 + (insert.Item3 Mod cols) * (s.Width + 12), 30 + (insert.Item3 \ cols) * (s.Height + 30)) + New Size(f.ThumbPages2.AutoScrollPosition)
                                For Each ev As String In {"OnMouseDown", "OnMouseUp"}
-                                   GetType(Control).GetMethod(ev, Flags).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, 30, 30, 0)})
+                                   GetType(Control).GetMethod(ev, Flags).Invoke(f.ThumbPages2, {New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
                                Next
+                               Assert.True(f.ThumbPages2.GetItemSelectState(insert.Item3))
                                Answer = MakePdf(Path.Combine(dir, insert.Item2 & ".pdf"), insert.Item2)
                                insert.Item1.PerformClick()
                            Next
                            Dim pages = PdfText(f.GDcurrentPDF).Split(ChrW(12)).Select(Function(p) p.Trim).Where(Function(p) p <> "")
-                           Assert.Equal({"Before", "Page one", "After", "Page two", "Page three"}, pages)
+                           Assert.Equal({"Before", "Page one", "After", "Before2", "Page two", "After2", "Page three", "End"}, pages)
                        End Sub)
     End Sub
 
@@ -227,11 +235,16 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
-    ''' <summary>A pattern saved on the ID Inspector tab is deleted with the button beside the pattern list.</summary>
+    ''' <summary>
+    ''' A pattern saved on the ID Inspector tab is deleted with the button beside the pattern list; the workflow's
+    ''' patterns stay in both lists, and the SSN search still finds the SSNs.
+    ''' </summary>
     <Fact>
     Public Sub APatternSavedOnTheIDInspectorTabIsDeletedWithTheButtonBesideIt()
         Dim name As String = "Pattern" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim pdf As String = MakePdf(Path.Combine(NewFolder(), "two-ssns.pdf"), "Mine 123-45-6789 and yours 987-65-4321")
         WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
                            f.RibbonTabSettings.PerformClick()
                            f.TabSettingsIDInspector.PerformClick()
                            f.btnNewPrivacyPattern.PerformClick()
@@ -245,6 +258,16 @@ Public Class ComposerJobTests
                            Assert.True(f.TabSettingsIDInspector.AttachedControl.Contains(f.btnScriptDelete))
                            f.btnScriptDelete.PerformClick()
                            Assert.Equal(-1, f.ComboPatterns.FindStringExact(name))
+                           Dim combo = CType(Field(f, "comboRegex"), ComboBox)
+                           For Each pattern As String In {"SSN", "Email", "Credit Card"}
+                               Assert.True(combo.FindStringExact(pattern) >= 0 AndAlso f.ComboPatterns.FindStringExact(pattern) >= 0, pattern)
+                           Next
+                           f.RibbonTabPrivacy.PerformClick()
+                           combo.SelectedIndex = combo.FindStringExact("SSN")
+                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Contains("123-45-6789", found)
+                           Assert.Contains("987-65-4321", found)
                        End Sub)
     End Sub
 
