@@ -529,6 +529,17 @@ namespace GdPicture14
             var png = Path.Combine(dir, "p.png"); b.Save(png, System.Drawing.Imaging.ImageFormat.Png);
             var t = Path.Combine(dir, "t" + Guid.NewGuid().ToString("N")); Tools.Run("tesseract", $"{Tools.Q(png)} {Tools.Q(t)} {tessArgs} -c textonly_pdf=1 pdf", out int code);
             if (code != 0 || !File.Exists(t + ".pdf")) throw new IOException("tesseract failed");
+            // tesseract stretches each word and its trailing space over the word's box, in a font of the line's height that ends at the
+            // baseline (Descent -1): the space goes, so the word spans its box, and the font descends a quarter below the baseline,
+            // so a word's text box holds the whole word at the line's font height, as a text PDF's does.
+            using (var td = PdfReader.Open(new MemoryStream(File.ReadAllBytes(t + ".pdf")), PdfDocumentOpenMode.Modify))
+            {
+                var c = td.Pages[0].Contents.Elements.GetDictionary(0); var s = Encoding.ASCII.GetString(c.Stream.UnfilteredValue); c.Elements.Remove("/Filter");
+                c.Stream.Value = Encoding.ASCII.GetBytes(Regex.Replace(s, @"([\d.]+) Tz \[ <((?:[0-9A-F]{4})+?)0020> \]", m =>
+                    (double.Parse(m.Groups[1].Value, CultureInfo.InvariantCulture) * (m.Groups[2].Length / 4 + 1) / (m.Groups[2].Length / 4)).ToString(CultureInfo.InvariantCulture) + " Tz [ <" + m.Groups[2].Value + "> ]"));
+                foreach (var f in td.Internals.GetAllObjects().OfType<PdfDictionary>().Where(o => o.Elements.GetName("/Type") == "/FontDescriptor")) f.Elements.SetInteger("/Descent", -250);
+                td.Save(t + ".pdf");
+            }
             var page = doc.Pages[pg - 1];
             using (var form = XPdfForm.FromFile(t + ".pdf"))
             using (var g = XGraphics.FromPdfPage(page, XGraphicsPdfPageOptions.Append)) g.DrawImage(form, 0, 0, page.Width.Point, page.Height.Point);

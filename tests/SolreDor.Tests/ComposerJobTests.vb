@@ -127,10 +127,13 @@ Public Class ComposerJobTests
         Next
     End Sub
 
-    Private Shared Function PdfText(pdf As GdPicture14.GdPicturePDF) As String
+    ''' <summary>The saved document's text from pdftotext, or (page > 0) as tesseract reads that page rendered at 200 dpi.</summary>
+    Private Shared Function PdfText(pdf As GdPicture14.GdPicturePDF, Optional page As Integer = 0) As String
         Dim file As String = Path.Combine(NewFolder(), "out.pdf")
         pdf.SaveToFile(file)
-        Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        Dim psi As New ProcessStartInfo("pdftotext", """" & file & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        If page > 0 Then psi.FileName = "sh" : psi.Arguments = "-c ""pdftoppm -r 200 -f $1 -l $1 -png $0 | tesseract - -"" """ & file & """ " & page
+        Dim p As Process = Process.Start(psi)
         Dim text As String = p.StandardOutput.ReadToEnd
         p.WaitForExit()
         Return text
@@ -207,7 +210,8 @@ Public Class ComposerJobTests
 
     ''' <summary>
     ''' A LibreOffice-made PDF whose first page is blank: its pages are taken as image pages, the SSN search
-    ''' OCRs them, and approving the matches blacks both SSNs out of the text page.
+    ''' OCRs them, and approving the matches with the white mask takes both SSNs out of the text page: no digit
+    ''' stays on the page rendered at 200 dpi (a white box leaves what it misses for tesseract to read; a black one reads as ink).
     ''' </summary>
     <Fact>
     Public Sub ApprovedSSNsAreRedactedFromTheOCRPage()
@@ -220,10 +224,12 @@ Public Class ComposerJobTests
                            CType(Field(f, "rbAllPages"), RadioButton).Checked = True
                            CType(Field(f, "btnPatternSearch"), Object).PerformClick()
                            Assert.Equal(2, f.lstSearchResults.Items.Count)
+                           f.rbRedactWhite.Checked = True
                            CType(Field(f, "btnPatternApprove"), Object).PerformClick()
                            Dim text As String = PdfText(f.GDcurrentPDF)
                            Assert.DoesNotContain("123-45-6789", text)
                            Assert.DoesNotContain("987-65-4321", text)
+                           Assert.DoesNotMatch("\d", PdfText(f.GDcurrentPDF, 2))
                        End Sub)
     End Sub
 
