@@ -201,6 +201,7 @@ Partial Public Class clsWorkerThread
 
                             Else
                                 myBatchItem.PDFFile = imageImportPDF
+                                File.Copy(imageImportPDF, myBatchItem.OriginalPDFFile)
                                 NotifyProgress("  Success Converting " & Path.GetFileName(infile) & " To PDF")
                                 NotifyStatus("   Converted Image To PDF On " & Path.GetFileName(infile))
                                 ' Closes any document left from earlier work before loading.

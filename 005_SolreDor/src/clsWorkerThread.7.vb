@@ -413,6 +413,8 @@ Partial Public Class clsWorkerThread
             If MiningProps(_ThreadId).WorkflowName <> "" Then
                 pdfGDDestFile.LoadFromFile(inDoc.OriginalPDFFile, True)
             End If
+            pdfGDWFile.SetMeasurementUnit(GdPicture14.PdfMeasurementUnit.PdfMeasurementUnitInch)
+            pdfGDWFile.SetOrigin(GdPicture14.PdfOrigin.PdfOriginTopLeft)
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             For wfcount As Integer = 0 To wfDataSet.Tables(0).Rows.Count - 1
                 rowCur = wfDataSet.Tables(0).Rows(wfcount)

@@ -273,18 +273,19 @@ Public Class BatchJobTests
 
     ''' <summary>
     ''' A profile with the "Default" privacy workflow, Audit Infractions and send-to-QC ticked in the
-    ''' window puts each document into the QA queue (FileInfractions rows with status QC), where one is
-    ''' released and one rejected.
+    ''' window saves each document (a text PDF, a PNG, a TIFF) with its SSNs blacked out and puts it into
+    ''' the QA queue (FileInfractions rows with status QC), where one is released and one rejected.
     ''' </summary>
     <Fact>
     Public Sub AuditedPrivacyProfileSendsItsDocumentsToTheQAQueue()
         Dim name As String = "Audit" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
-        Dim pages As Integer
-        For Each n As String In {"a", "b"}
-            WorkerJobTests.MakePage(Path.Combine(root, n & ".png"), "", "SSN 123-45-6789")
-            Assert.True(New clsWorkerThread(1).ConvertImage2PDF(Path.Combine(root, n & ".png"), Path.Combine(inFolder, name & n & ".pdf"), pages))
-        Next
+        ' a text PDF with two SSNs, a PNG and a TIFF with one each
+        ComposerJobTests.MakePdf(Path.Combine(inFolder, name & "a.pdf"), "Mine 123-45-6789 and yours 987-65-4321")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, name & "b.png"), "", "SSN 123-45-6789")
+        Using png As New System.Drawing.Bitmap(Path.Combine(inFolder, name & "b.png"))
+            png.Save(Path.Combine(inFolder, name & "c.tif"), System.Drawing.Imaging.ImageFormat.Tiff)
+        End Using
         Isolated({name}, Sub()
                              MakeProfile(name, New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "Default"})
                              Using f As frmMain = OpenMainWindow()
@@ -295,20 +296,29 @@ Public Class BatchJobTests
                                  f.btnSaveDocType.PerformClick()
                                  Dim watch As frmWatchFolder = WatchScreen(f)
                                  watch.btnStart.PerformClick()
-                                 Assert.True(WaitFor(Function() Statuses(name) = "QC,QC"), Statuses(name))
+                                 Assert.True(WaitFor(Function() Statuses(name) = "QC,QC,QC" AndAlso Directory.GetFiles(inFolder).Length = 0), Statuses(name))
                                  watch.btnStart.PerformClick()
+                                 ' each saved with its SSNs blacked out: none left in its text
+                                 Assert.Equal({name & "a.pdf", name & "b.pdf", name & "c.pdf"}, Released(outFolder))
+                                 For Each out As String In Released(outFolder)
+                                     Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", """" & Path.Combine(outFolder, out) & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                                     Assert.DoesNotMatch("\d{3}-\d{2}-\d{4}", p.StandardOutput.ReadToEnd)
+                                     p.WaitForExit()
+                                 Next
                                  f.mtQA.PerformClick()
                                  Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
-                                 Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.StartsWith(name)).ToList
-                                 Assert.Equal({name & "a.pdf", name & "b.pdf"}, ours.Select(Function(n) n.Text).OrderBy(Function(t) t))
+                                 ' the queue names an image document after its converted PDF: ours are known by their ids
+                                 Dim ids = getDataSet("SELECT ProfileName, UniqueID FROM DocsProcessed", strPrivacyAuditConn, "mySQL").Tables(0).Rows.Cast(Of DataRow).Where(Function(r) r(0).ToString = name).Select(Function(r) r(1).ToString).ToList
+                                 Dim ours = tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) ids.Contains(CStr(n.Tag))).ToList
+                                 Assert.Equal(3, ours.Count)
                                  ' the queue opened its first document; it is released where the worker saved it, then the next one is rejected
-                                 Dim first As String = tree.SelectedNode.Text
+                                 Dim first As String = CStr(tree.SelectedNode.Tag)
                                  f.btnQCRelease.PerformClick()
-                                 Assert.Equal(ours.Single(Function(n) n.Text <> first).Text, tree.SelectedNode.Text)
+                                 Assert.Contains(CStr(tree.SelectedNode.Tag), ids.Where(Function(t) t <> first))
                                  AnswerYes.Add("reject")
                                  f.btnReject2.PerformClick()
-                                 Assert.Equal({"Completed", "Rejected"}, Statuses(name).Split(","c).OrderBy(Function(t) t))
-                                 Assert.Contains(first, Released(outFolder))
+                                 Assert.Equal({"Completed", "QC", "Rejected"}, Statuses(name).Split(","c).OrderBy(Function(t) t))
+                                 Assert.Equal(3, Released(outFolder).Length)
                                  ' out of the queue again, so that later tests' windows do not open these
                                  For Each n In ours
                                      dbUpdateQCStatus(n.Tag, "Deleted", "")

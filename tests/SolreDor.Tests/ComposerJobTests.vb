@@ -16,7 +16,7 @@ Public Class ComposerJobTests
     End Function
 
     ''' <summary>A PDF with one line of text on each page (an empty line: a Code 128 separator page).</summary>
-    Private Shared Function MakePdf(file As String, ParamArray lines As String()) As String
+    Friend Shared Function MakePdf(file As String, ParamArray lines As String()) As String
         Dim pdf As New GdPicture14.GdPicturePDF
         pdf.NewPDF()
         For Each line As String In lines
