@@ -843,13 +843,13 @@ namespace CloudStorage {
     private void DownloadFrom(string url, bool directDownload) {
       var headers = new TextBuffer();
       var originalHeaders = new TextBuffer();
+      originalHeaders.I(iY());
       try {
         eJ(directDownload);
         // When resuming from a non-zero offset, an open-ended Range header is added. For example,
         // offset 1000 sends "Range: bytes=1000-". The original headers are restored afterwards.
         if (rct > 0L) {
           headers.I(iY());
-          originalHeaders.I(iY());
           if (headers.T() > 0 && !headers.ee("\r\n")) {
             headers.v("\r\n");
           }
