@@ -69,13 +69,13 @@ namespace CloudStorage
 
         public async Task UploadRangeAsync(string path, bool overwrite) {
             TextBuffer2 rangeBuffer = new TextBuffer2();
+            // Keep the existing headers so the finally block can restore them.
             TextBuffer2 headerBuffer = new TextBuffer2();
+            headerBuffer.S(tC());
             try {
                 ResumeIfNeeded(overwrite);
                 if (StartByte > 0) {
                     rangeBuffer.S(tC());
-                    // Keep the existing headers so the finally block can restore them.
-                    headerBuffer.S(tC());
                     // Make sure the existing headers end with CRLF before the Range line is
                     // appended.
                     if (rangeBuffer.W() > 0 && !rangeBuffer.ee("\r\n")) {
