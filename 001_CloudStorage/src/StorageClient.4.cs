@@ -251,6 +251,7 @@ namespace CloudStorage
 		{
 			TextBuffer2 requestHeaders = new TextBuffer2();
 			TextBuffer2 headerBuffer = new TextBuffer2();
+			headerBuffer.MakeString(GetOtherHeaders());
 
 			try
 			{
@@ -258,7 +259,6 @@ namespace CloudStorage
 				if (StartByte > 0L)
 				{
 					requestHeaders.MakeString(GetOtherHeaders());
-					headerBuffer.MakeString(GetOtherHeaders());
 					// The Range line needs its own CRLF separator so that it does not run into the
 					// last existing header.
 					if (requestHeaders.Length() > 0 && !requestHeaders.EndsWith("\r\n"))
@@ -277,9 +277,8 @@ namespace CloudStorage
 			}
 			finally
 			{
-				// The header buffer is only filled when a range was added, so on a fresh download
-				// this resets the other headers to empty rather than restoring their earlier
-				// value.
+				// The header buffer holds the other headers as they were before the request, so
+				// this restores their earlier value.
 				SetOtherHeaders(headerBuffer.AsString());
 				FinishTransfer();
 			}
