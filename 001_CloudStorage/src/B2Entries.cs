@@ -2,7 +2,7 @@ using System;
 using System.Globalization;
 using System.Text;
 
-// The records of the async B2 client (B2Api, BucketClient; part B2, issue 21): the account state of
+// The records of the async B2 client (B2Api, BucketClient): the account state of
 // b2_authorize_account, a file, a file info (metadata) field, a bucket and a part of a large file as
 // the B2 JSON answers give them, and the timestamp formatter of BucketClient.
 namespace CloudStorage {

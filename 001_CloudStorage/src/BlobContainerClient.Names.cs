@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
   /// <summary>
-  /// BlobContainerClient's other half (part AZ): the second names under which BlobContainerClient.2-.5 reach the
+  /// BlobContainerClient's other half: the second names under which BlobContainerClient.2-.5 reach the
   /// fields and methods of BlobContainerClient.cs/.2 (clw the container, cmi the lease id, cmv the snapshot, cmo the
   /// previous snapshot, clx/clu the container/blob list markers, cmm the prefix, clt the list delimiter, cmy the
   /// other headers, m/O the blob/container lists, k the metadata, clm the block list, cls the blob data, cna the

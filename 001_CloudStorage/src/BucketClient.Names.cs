@@ -2,7 +2,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// BucketClient's second names for the B2Api calls and settings it uses (part B2, issue 21): the bucket list
+	/// BucketClient's second names for the B2Api calls and settings it uses: the bucket list
 	/// (l, pV), a file's versions deleted (r), a download by name (p), a listing's delimiter (e), prefix (g) and
 	/// cursor (U, o, ph), the file list (K) and its pages (pA names, pI unfinished large files), a bucket created (t)
 	/// or deleted (pO), an upload (H), an unfinished large file cancelled (pq), a file version deleted (pe), and

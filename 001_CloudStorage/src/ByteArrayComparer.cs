@@ -1,5 +1,5 @@
 namespace CloudStorage {
-	/// <summary>Searches byte arrays (part AB, issue 17).</summary>
+	/// <summary>Searches byte arrays.</summary>
 	internal static class ByteArrayComparer {
 		/// <summary>The first index in [start, end) where pattern starts and fits before end, or -1.</summary>
 		public static int J(byte[] data, byte[] pattern, int start, int end) {

@@ -6,7 +6,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using nsoftware.Sys.Internal.Public;
 
-// The types CertificateManager works with (issue 18): its event listener, extensions and request attributes,
+// The types CertificateManager works with: its event listener, extensions and request attributes,
 // the certificate container it parses and imports, and its stores (the managed ones of CertStores.cs under the
 // names it calls, and the Windows system store through CryptoAPI, Windows only).
 namespace CloudStorage {

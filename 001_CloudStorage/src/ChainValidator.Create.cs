@@ -7,7 +7,7 @@ using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 
-// ChainValidator's certificate-creation and key helpers that CertificateManager calls (issue 18): keys, names,
+// ChainValidator's certificate-creation and key helpers that CertificateManager calls: keys, names,
 // extensions, certificates and certificate requests in DER, and their export formats. RSA and ECDSA (P-256/384/521) keys.
 namespace CloudStorage {
 	internal sealed partial class ChainValidator {

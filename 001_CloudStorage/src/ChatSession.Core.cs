@@ -4,7 +4,7 @@ using System.Threading;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// The other half of the TCP client (ChatSession.cs, .2 and .3 hold its steps), part AB, issue 17:
+	// The other half of the TCP client (ChatSession.cs, .2 and .3 hold its steps):
 	// its state, the connection under it, the firewall tunnel settings, the event pump that the
 	// forced connect and close wait in, and the names under which .3 and the subclasses reach it.
 	internal partial class ChatSession {

@@ -1,5 +1,5 @@
 namespace CloudStorage {
-	/// <summary>The TLS settings of a connection that the public components read and set (part PUB, issue 22):
+	/// <summary>The TLS settings of a connection that the public components read and set:
 	/// the certificate accepted unconditionally, the client certificate, the TLS implementation, and the server
 	/// certificate of the last connection (kept encoded, decoded when read).</summary>
 	internal partial class ChatSession {

@@ -3,8 +3,8 @@ using System.Globalization;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	/// <summary>ClientBase's names that the WebHDFS client calls and the contracts do not hold yet (part HD, pending for
-	/// part AH): the response JSON selected by path, its i-th child ("path/[i]"), its values, and the request body.</summary>
+	/// <summary>ClientBase's names that the WebHDFS client calls and the contracts do not hold yet:
+	/// the response JSON selected by path, its i-th child ("path/[i]"), its values, and the request body.</summary>
 	internal abstract partial class ClientBase {
 		/// <summary>Selects the index-th child (1-based) of a path.</summary>
 		protected internal new void X(string path, int index) { ResponseJson.cY(path + "/[" + index.ToString(CultureInfo.InvariantCulture) + "]"); }

@@ -1,8 +1,8 @@
 using System;
 using System.Threading.Tasks;
 
-// Shared service-client names (part AH's ClientBase, issue 17) that OneDrive's DriveBrowser calls and that part AH
-// has not written yet. Written by part OD (issue 21); delete each one that ClientBase/TransferBase comes to declare.
+// Shared service-client names of ClientBase that OneDrive's DriveBrowser calls and that ClientBase
+// does not declare yet; delete each one that ClientBase/TransferBase comes to declare.
 namespace CloudStorage {
 	internal abstract partial class ClientBase {
 		private JsonBodyWriter bodyWriter;

@@ -2,7 +2,7 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// Launchers of the async machines of CodecOptions.7.cs (part AB, issue 17): the async steps of
+	// Launchers of the async machines of CodecOptions.7.cs: the async steps of
 	// CodecOptions.3.cs start them.
 	internal sealed partial class CodecOptions {
 		[AsyncStateMachine(typeof(SoftBreakWriter))]

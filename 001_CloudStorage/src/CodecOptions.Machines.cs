@@ -2,7 +2,7 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// The async state machines that CodecOptions.4.cs starts (part AB, issue 17). Each one runs the
+	// The async state machines that CodecOptions.4.cs starts. Each one runs the
 	// readable async body of its step (CodecOptions.8.cs and .9.cs), in the shape of the machines of
 	// CodecOptions.7.cs: State -1 starts, 0 resumes after the awaited body, -2 is done.
 	internal sealed partial class CodecOptions {

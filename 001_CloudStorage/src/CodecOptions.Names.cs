@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	// The codec's files name its fields and steps in three ways (CodecOptions.cs/.3/.4/.6 readable,
 	// .5/.8/.9 and the machines of .7 short, -Async long). Each name here is the member of the same
-	// setting, stream, buffer or step (part AB, issue 17).
+	// setting, stream, buffer or step.
 	internal sealed partial class CodecOptions {
 		// Streams: the job's input and output.
 		internal IAuthMethod j { get { return Source; } set { Source = value; } }

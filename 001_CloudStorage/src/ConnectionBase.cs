@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// The TCP connection under a ChatSession (part AB, issue 17): connects to a host and port, writes,
+	/// The TCP connection under a ChatSession: connects to a host and port, writes,
 	/// and reads in the background, handing what arrives to the session as raw blocks, in line mode as
 	/// lines without their terminator, or in byte-count mode (yu) at most n bytes, keeping the rest for
 	/// the next mode. Reading pauses while the session does not accept data; what arrives while the

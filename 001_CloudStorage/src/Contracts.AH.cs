@@ -2,8 +2,8 @@ using System;
 using System.Security.Cryptography;
 using System.Threading.Tasks;
 
-// Shared contracts of part AH (issue 17): the declarations and member signatures that the other
-// parts call, taken from the callers in 001. Bodies that still throw are filled by part AH.
+// Shared contracts: the declarations and member signatures that the other
+// parts call, taken from the callers in 001. Bodies that still throw are yet to be filled.
 namespace CloudStorage {
 	/// <summary>The HTTP component's base over the TCP client: form/upload state and the transfer events.</summary>
 	internal abstract class FormUploader : ChatSession, ChatSession.IListener {
@@ -312,7 +312,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>One part of a Glacier multipart upload, as ListParts reports it. (CloudFileClient's B2 part
-	/// record reads other members under the same letters, W() as a long: it gets its own type in part S.)</summary>
+	/// record reads other members under the same letters, W() as a long: it gets its own type.)</summary>
 	internal sealed class PartInfo {
 		private string description = "";
 		private string creationDate = "";

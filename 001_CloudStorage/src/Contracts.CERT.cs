@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using System.Security.Cryptography;
 using System.Text;
 
-// Shared contracts of part CERT (issue 17), filled by part CERT (issue 18): the certificate handle of the
+// Shared contracts: the certificate handle of the
 // async family, host-name matching, and ChainValidator's members that the other files call.
 namespace CloudStorage {
 	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>

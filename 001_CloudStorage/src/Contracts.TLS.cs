@@ -1,9 +1,9 @@
 using System;
 using System.Threading.Tasks;
 
-// Shared contracts of part TLSW (issue 17): the declarations and member signatures that the other
-// parts call, taken from the callers in 001. Bodies that still throw are filled by part TLSW;
-// StringUtil's instance half and ITimeoutSettings are filled by part S (issue 20).
+// Shared contracts: the declarations and member signatures that the other
+// parts call, taken from the callers in 001. Bodies that still throw are yet to be filled;
+// StringUtil's instance half and ITimeoutSettings are filled in other files.
 namespace nsoftware.Sys.Internal.Public {
 	/// <summary>An SSPI handle (credentials or security context): two pointer-sized words.</summary>
 	[System.Runtime.InteropServices.StructLayout(System.Runtime.InteropServices.LayoutKind.Sequential)]

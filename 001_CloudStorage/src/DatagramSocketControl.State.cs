@@ -5,7 +5,7 @@ using System.Net.Sockets;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// The UDP component's state that its file reads but does not declare (part AB, issue 17).
+	// The UDP component's state that its file reads but does not declare.
 	internal partial class DatagramSocketControl {
 		/// <summary>A host lookup still running (dropped when a new host is set).</summary>
 		private Task<IPHostEntry> pendingLookup;

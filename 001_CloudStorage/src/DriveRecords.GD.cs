@@ -1,4 +1,4 @@
-// The second names under which the Google Drive client (DriveClient, part GD, issue 21) reads and fills its
+// The second names under which the Google Drive client (DriveClient) reads and fills its
 // records: a file (UploadRequest), a permission (UploadWindow) and the account's About data (FileLock).
 namespace CloudStorage {
 	internal sealed partial class UploadRequest {

@@ -2,7 +2,7 @@ using System.IO;
 using System.Threading;
 using System.Threading.Tasks;
 
-// The async family's stream over a local file and its adapter over any Stream (part AB, issue 17).
+// The async family's stream over a local file and its adapter over any Stream.
 namespace CloudStorage {
 	/// <summary>Wraps a Stream as an IAuthMethod.</summary>
 	internal class StreamAdapter : IAuthMethod {

@@ -3,8 +3,7 @@ using System.IO;
 using System.IO.Compression;
 using System.Text;
 
-// HPACK (RFC 7541) and zlib helpers of the HTTP/2 frames and the content decoder in gzip.cs
-// (part AB, issue 17).
+// HPACK (RFC 7541) and zlib helpers of the HTTP/2 frames and the content decoder in gzip.cs.
 namespace CloudStorage {
 	/// <summary>The HPACK Huffman code (RFC 7541, appendix B): C encodes a string, q decodes bytes.</summary>
 	internal static class HuffmanCoder {

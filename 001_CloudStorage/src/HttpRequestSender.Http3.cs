@@ -1,7 +1,7 @@
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	/// <summary>The names the HTTP/3 session calls (part Q).</summary>
+	/// <summary>The names the HTTP/3 session calls.</summary>
 	internal partial class HttpRequestSender {
 		/// <summary>A response event: 0 a header pair, 1 the end of the headers, 2 body bytes, 3 the end.</summary>
 		internal async Task r(int phase, object input) {

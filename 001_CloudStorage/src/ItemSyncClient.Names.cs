@@ -2,7 +2,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
   /// <summary>
-  /// ItemSyncClient's other half (part SF): the second names under which ItemSyncClient.2-.7 reach its fields and
+  /// ItemSyncClient's other half: the second names under which ItemSyncClient.2-.7 reach its fields and
   /// methods. Lists: est the items (shareItems), esu the share links (entityList), esw the users (noteList), esv
   /// the permissions (linkList); etp the id an answer gives (tempPath), etn the new link's URI (uploadId), eue the
   /// OAuth state, ics the scratch text (ExtraBuffer), eth the chunk being sent (checksumBuffer), jx the encrypted

@@ -1,5 +1,5 @@
 namespace CloudStorage {
-	// The parser's events, handed on to the XML component's listener (part AB, issue 17).
+	// The parser's events, handed on to the XML component's listener.
 	internal sealed partial class MarkupProcessor {
 		void IMarkupProcessor.uR(string text) { NotifyText(text); }
 		void IMarkupProcessor.AO(string prefix, string uri) { NotifyPrefixed(prefix, uri); }

@@ -4,8 +4,8 @@ using System.IO;
 using System.Text;
 using System.Threading.Tasks;
 
-// The parser's and the XML component's event interfaces, and the XML writer behind MarkupProcessor
-// (part AB, issue 17), written from their calls.
+// The parser's and the XML component's event interfaces, and the XML writer behind MarkupProcessor,
+// written from their calls.
 namespace CloudStorage {
 	/// <summary>Receives XmlTextParser's events.</summary>
 	internal interface IMarkupProcessor {

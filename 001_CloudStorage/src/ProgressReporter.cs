@@ -1,6 +1,6 @@
 namespace CloudStorage {
 	/// <summary>
-	/// Hands a transfer's progress (percent) on to the component that hosts it (part AB, issue 17):
+	/// Hands a transfer's progress (percent) on to the component that hosts it:
 	/// hosts that take progress implement IDecoderOwner.
 	/// </summary>
 	internal sealed class ProgressReporter {

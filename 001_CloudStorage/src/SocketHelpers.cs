@@ -3,7 +3,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Threading.Tasks;
 
-// Socket helpers of the listener and the UDP component (part AB, issue 17).
+// Socket helpers of the listener and the UDP component.
 namespace CloudStorage {
 	/// <summary>One reusable socket operation: its SocketAsyncEventArgs and the task of its current run.</summary>
 	internal sealed class AsyncSendOperation {

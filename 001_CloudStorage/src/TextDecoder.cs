@@ -1,5 +1,5 @@
 namespace CloudStorage {
-	/// <summary>A component's charset: text to bytes (o) and bytes to text (Y) (part AB, issue 17).</summary>
+	/// <summary>A component's charset: text to bytes (o) and bytes to text (Y).</summary>
 	internal sealed class TextDecoder {
 		private string charset;
 

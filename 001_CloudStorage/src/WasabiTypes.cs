@@ -4,7 +4,7 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading.Tasks;
 
-// The types that WasabiStorage.API.Net.cs (part WAS, issue 21) names and no file declares, written from
+// The types that WasabiStorage.API.Net.cs names and no file declares, written from
 // their uses there: uv<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
 // requests, the XML answer selected by path), its bucket/object/part entry records uS, uN, uq, the
 // owner's event sink vg, the compliance settings yy (bucket) and yv (object), and the XML writer TT.

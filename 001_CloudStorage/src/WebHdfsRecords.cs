@@ -1,6 +1,6 @@
 using System;
 
-// The WebHDFS records of WebHdfsFileSystem (part HD, issue 21): a FileStatus object of the
+// The WebHDFS records of WebHdfsFileSystem: a FileStatus object of the
 // GETFILESTATUS / LISTSTATUS answers and the ContentSummary of GETCONTENTSUMMARY, filled field by
 // field from the JSON and handed on to the ResourceList event.
 namespace CloudStorage {

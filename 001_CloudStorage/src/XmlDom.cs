@@ -5,7 +5,7 @@ using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading.Tasks;
 
-// The DOM, names, namespaces and helpers of XmlTextParser (part AB, issue 17), written from its calls.
+// The DOM, names, namespaces and helpers of XmlTextParser, written from its calls.
 namespace CloudStorage {
 	/// <summary>An element name: prefix (e), local name (iqm), namespace URI (Q) and the name as written (d).</summary>
 	internal sealed class QualifiedName {

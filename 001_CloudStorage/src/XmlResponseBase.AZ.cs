@@ -3,7 +3,7 @@ using System.Globalization;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	/// <summary>XmlResponseBase's names that the Azure clients call and part AH's half does not hold (part AZ):
+	/// <summary>XmlResponseBase's names that the Azure clients call and its other half does not hold:
 	/// reading the answer's XML by path, and the request helpers both clients share.</summary>
 	internal abstract partial class XmlResponseBase {
 		/// <summary>The reader of an error answer: p takes its text, b loads it as the answer's XML.</summary>

@@ -1,7 +1,7 @@
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-  // The names under which MarkupProcessor and GlacierApiClient call the parser (part AB, issue 17):
+  // The names under which MarkupProcessor and GlacierApiClient call the parser:
   // each one is the parser method of the same setting or step.
   internal sealed partial class XmlTextParser {
     public void ia() { Reset(); }
