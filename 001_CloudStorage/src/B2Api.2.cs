@@ -121,7 +121,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               text.v("\r\n");
           }
 
-          base.ih(text.K());
+          base.SetOtherHeaders(text.K());
     }
 
     #region LDR::DoReset
@@ -148,7 +148,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       base.@in("");
       base.GB("");
       base.LX("");
-      base.ih("");
+      base.SetOtherHeaders("");
       base.GN("");
     }
 

@@ -560,7 +560,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       text.v(header.I());
       text.v("\r\n");
     }
-    base.ih(text.K());
+    base.SetOtherHeaders(text.K());
   }
 
   protected internal override void ResetRequest()
@@ -569,7 +569,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
     base.GB("");
     base.LX("");
-    base.ih("");
+    base.SetOtherHeaders("");
     base.GN("");
   }
 

@@ -2136,7 +2136,7 @@ namespace CloudStorage {
 				headers.v ("\r\n");
 			}
 
-			base.QG (headers.M ());
+			base.SetOtherHeaders (headers.M ());
 		}
 
 		/// <summary>
@@ -2190,7 +2190,7 @@ namespace CloudStorage {
 			base.ResetRequest ();
 			base.Nj ("");
 			base.er ("");
-			base.QG ("");
+			base.SetOtherHeaders ("");
 			base.NB ("");
 		}
 

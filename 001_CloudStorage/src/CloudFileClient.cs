@@ -1981,7 +1981,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       headers.v(header.n());
       headers.v("\r\n");
     }
-    base.QG(headers.M());
+    base.SetOtherHeaders(headers.M());
   }
 
 
@@ -2035,7 +2035,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     base.Qd("");
     base.Nj("");
     base.er("");
-    base.QG("");
+    base.SetOtherHeaders("");
     base.NB("");
   }
 

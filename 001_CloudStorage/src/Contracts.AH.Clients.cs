@@ -148,7 +148,7 @@ namespace CloudStorage {
 		}
 		/// <summary>The value at the selected JSON path.</summary>
 		public string I() { return ResponseJson.GetXText(); }
-		public new void ih(string value) { base.ih(value); }
+		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
 		public new void ir(string value) { base.ir(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
 		public new void K() {
@@ -273,7 +273,7 @@ namespace CloudStorage {
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
 		public bool HasResponseText() { return responseXml != null; }
-		public new void ih(string value) { base.ih(value); }
+		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
 		public new void LW(string value) { base.LW(value); }
 		public new void LX(string value) { base.LX(value); }
 		/// <summary>The selected element's name.</summary>

@@ -298,8 +298,8 @@ namespace CloudStorage {
 				requestBuffer = new TextBuffer2();
 				headerBuffer = new TextBuffer2();
 				parentBuffer = new TextBuffer2();
-				parentBuffer.S(Owner.tC());
-				headerBuffer.S(Owner.tC());
+				parentBuffer.S(Owner.GetOtherHeaders());
+				headerBuffer.S(Owner.GetOtherHeaders());
 				// Extra headers must end with CRLF before the If-Match line is appended, or the
 				// two lines would run together.
 				if (headerBuffer.W() > 0 && !headerBuffer.ee("\r\n"))
@@ -340,12 +340,12 @@ namespace CloudStorage {
 				// the earlier value even if the request throws.
 				try
 				{
-					Owner.ih(headerBuffer.K());
+					Owner.SetOtherHeaders(headerBuffer.K());
 					await Owner.T(requestBuffer.K(), 2, Owner.dud.r());
 				}
 				finally
 				{
-					Owner.ih(parentBuffer.K());
+					Owner.SetOtherHeaders(parentBuffer.K());
 				}
 				// A session counts as valid only when both expirationDateTime and uploadUrl are
 				// present; if either is missing, an ApiException with code 600 is raised.

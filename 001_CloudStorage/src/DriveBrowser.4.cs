@@ -37,7 +37,7 @@ namespace CloudStorage {
                 int chunkIndex = tX();
                 try {
                     contentType.S(eV());
-                    metadataBuffer.S(tC());
+                    metadataBuffer.S(GetOtherHeaders());
                     ClearLogs();
                     LogRequestResponse = true;
                     // Zero-byte content is sent directly to the item's content path, with no
@@ -76,7 +76,7 @@ namespace CloudStorage {
                     if (hasUploaded)
                         DeleteFileQuietly(tempFile.K());
                     LX(contentType.K());
-                    ih(metadataBuffer.K());
+                    SetOtherHeaders(metadataBuffer.K());
                     iS(chunkIndex);
                     LogRequestResponse = false;
                     ResetRequestState();
@@ -89,8 +89,8 @@ namespace CloudStorage {
             TextBuffer2 headerBuffer = new TextBuffer2();
             TextBuffer2 nameBuffer = new TextBuffer2();
             TextBuffer2 pathBuffer = new TextBuffer2();
-            nameBuffer.S(tC());
-            headerBuffer.S(tC());
+            nameBuffer.S(GetOtherHeaders());
+            headerBuffer.S(GetOtherHeaders());
             // A CRLF is appended so the If-Match line starts on its own header line.
             if (headerBuffer.W() > 0 && !headerBuffer.ee("\r\n"))
                headerBuffer.v("\r\n");
@@ -138,12 +138,12 @@ namespace CloudStorage {
             }
             await dud.LE();
             try {
-                ih(headerBuffer.K());
+                SetOtherHeaders(headerBuffer.K());
                 await SendCommandAsync(responseBuffer.K(), 7, dud.r());
             }
             finally {
                 // The previous extra headers are restored even if the request throws.
-                ih(nameBuffer.K());
+                SetOtherHeaders(nameBuffer.K());
             }
             // The item's timestamps are updated only after the request succeeds.
             if (eoo.W() > 0)

@@ -141,7 +141,7 @@ namespace CloudStorage {
 			TextBuffer2 saved = new TextBuffer2();
 			X("content", "", url);
 			ResumeIfNeeded(true);
-			saved.S(tC());
+			saved.S(GetOtherHeaders());
 			try {
 				if (StartByte > 0) {
 					headers.S(saved.K());
@@ -149,12 +149,12 @@ namespace CloudStorage {
 					headers.v("Range: bytes=");
 					headers.J(StartByte);
 					headers.v("-\r\n");
-					ih(headers.K());
+					SetOtherHeaders(headers.K());
 				}
 				BeginTransferAt(true, size);
 				await SendRequestAsync2(url.K(), 1, "", false);
 			} finally {
-				ih(saved.K());
+				SetOtherHeaders(saved.K());
 				FinishTransfer();
 			}
 			await StartUploadAsync(chunkBuffer, true);

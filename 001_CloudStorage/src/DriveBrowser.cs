@@ -613,7 +613,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       header.r('/');
       header.J(total);
       header.v("\r\n");
-      ih(header.K());
+      SetOtherHeaders(header.K());
   }
   
   /// <summary>

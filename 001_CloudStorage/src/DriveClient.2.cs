@@ -233,7 +233,7 @@ namespace CloudStorage {
             header.r('/');
             header.J(totalLength);
             header.v("\r\n");
-            ih(header.K());
+            base.SetOtherHeaders(header.K());
         }
         private void MergeQueryParameters() {
             TextBuffer2 query;

@@ -249,11 +249,11 @@ namespace CloudStorage
 			savedChunkSize = tX();
 			path = new TextBuffer2();
 			TextBuffer2 entityPart = new TextBuffer2();
-			path.S(tC());
+			path.S(base.GetOtherHeaders());
 			entityPart.v("Content-Length: 0\r\n");
 			entityPart.v("Content-Range: bytes */*\r\n");
 			iS(0);
-			ih(entityPart.K());
+			base.SetOtherHeaders(entityPart.K());
 
 			try
 			{
@@ -275,7 +275,7 @@ namespace CloudStorage
 			finally
 			{
 				iS(savedChunkSize);
-				ih(path.K());
+				base.SetOtherHeaders(path.K());
 				eea = false;
 			}
 		}

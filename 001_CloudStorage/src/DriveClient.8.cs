@@ -27,7 +27,7 @@ namespace CloudStorage {
       int savedRetryLimit = GetRetryLimit();
       try {
         savedName.Assign(GetResourceName());
-        savedHeaders.Assign(GetHeaderText());
+        savedHeaders.Assign(GetOtherHeaders());
         ClearLogs();
         LogRequestResponse = true;
         if (updateExisting) {
@@ -73,7 +73,7 @@ namespace CloudStorage {
         // These run even after a failure, so the caller's name, headers and retry limit are always
         // restored.
         SetResourceName(savedName.GetText());
-        SetHeaderText(savedHeaders.GetText());
+        SetOtherHeaders(savedHeaders.GetText());
         SetRetryLimit(savedRetryLimit);
         LogRequestResponse = false;
         ResetState();

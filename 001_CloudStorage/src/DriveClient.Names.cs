@@ -86,10 +86,6 @@ namespace CloudStorage {
 		private void GE() { ResetRequest(); }
 		private string cW(string name) { return GetHeaderValue(name); }
 		private string GetResponseHeader(string name) { return GetHeaderValue(name); }
-		private string GetOtherHeaders() { return tC(); }
-		private void SetOtherHeaders(string value) { ih(value); }
-		private string GetHeaderText() { return tC(); }
-		private void SetHeaderText(string value) { ih(value); }
 		private int GetRetryLimit() { return tX(); }
 		private void SetRetryLimit(int value) { iS(value); }
 		/// <summary>The name the upload's chunks are reported under (the file's title).</summary>

@@ -755,9 +755,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer savedHeaders = new TextBuffer();
     // The caller's custom headers are saved and restored in the finally block, so a Prefer or
     // If-Match header added for one request never leaks into the next.
-    savedHeaders.I(iY());
+    savedHeaders.I(GetOtherHeaders());
     if (copy) {
-      headers.I(iY());
+      headers.I(GetOtherHeaders());
       if (headers.T() > 0 && ! headers.ee("\r\n")) {
         headers.v("\r\n");
       }
@@ -799,10 +799,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     HeaderWriter.jR();
     try {
-      QG(headers.M());
+      SetOtherHeaders(headers.M());
       a(url.M(), copy ? 2 : 7, HeaderWriter.I());
     } finally {
-      QG(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.M());
     }
 
     if (copy) {
@@ -824,8 +824,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       // A Range header is sent when resuming a partial download (rct greater than 0) or when an
       // explicit range is set.
       if (rct > 0L || base.R.T() > 0) {
-        headers.I(iY());
-        savedHeaders.I(iY());
+        headers.I(GetOtherHeaders());
+        savedHeaders.I(GetOtherHeaders());
         if (headers.T() > 0 && ! headers.ee("\r\n")) {
           headers.v("\r\n");
         }
@@ -834,13 +834,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         headers.v("Range: ");
         headers.e(range.S());
         headers.v("\r\n");
-        QG(headers.M());
+        SetOtherHeaders(headers.M());
       }
 
       T(true, size);
       AL(url.M(), 1, "", false);
     } finally {
-      QG(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.M());
       this.mA();
     }
 
@@ -1118,8 +1118,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     TextBuffer headers = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
-    savedHeaders.I(iY());
-    headers.I(iY());
+    savedHeaders.I(GetOtherHeaders());
+    headers.I(GetOtherHeaders());
     if (headers.T() > 0 && ! headers.ee("\r\n")) {
       headers.v("\r\n");
     }
@@ -1153,10 +1153,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.jR();
     HeaderWriter.jR();
     try {
-      QG(headers.M());
+      SetOtherHeaders(headers.M());
       a(url.M(), 2, HeaderWriter.I());
     } finally {
-      QG(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.M());
     }
 
     if (! TryGetValue("/json/expirationDateTime", uploadExpDate) || ! TryGetValue("/json/uploadUrl", resumeUrl)) throw new ServiceException(600, "Failed to create upload session.");
@@ -1196,7 +1196,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     int savedMode = tt();
     try {
       savedContentType.I(ig());
-      savedHeaders.I(iY());
+      savedHeaders.I(GetOtherHeaders());
       mR();
       base.N = true;
       // Zero-byte files go through a single PUT to /content, because the upload session path needs
@@ -1227,7 +1227,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     } finally {
       if (usingTempFile) eM(tempPath.M());
       er(savedContentType.M());
-      QG(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.M());
       Qy(savedMode);
       base.N = false;
       ResetFlags();
@@ -1243,8 +1243,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer headers = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
     TextBuffer parentRef = new TextBuffer();
-    savedHeaders.I(iY());
-    headers.I(iY());
+    savedHeaders.I(GetOtherHeaders());
+    headers.I(GetOtherHeaders());
     if (headers.T() > 0 && ! headers.ee("\r\n")) {
       headers.v("\r\n");
     }
@@ -1286,10 +1286,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     HeaderWriter.jR();
     try {
-      QG(headers.M());
+      SetOtherHeaders(headers.M());
       a(url.M(), 7, HeaderWriter.I());
     } finally {
-      QG(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.M());
     }
 
     if (this.clientCreatedTime.T() > 0) {
@@ -1339,7 +1339,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     header.K('/');
     header.o(total);
     header.v("\r\n");
-    QG(header.M());
+    SetOtherHeaders(header.M());
   }
 
   private void BuildRequestUrl(string path, TextBuffer url) {

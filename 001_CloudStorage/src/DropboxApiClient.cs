@@ -843,27 +843,27 @@ namespace CloudStorage {
     private void DownloadFrom(string url, bool directDownload) {
       var headers = new TextBuffer();
       var originalHeaders = new TextBuffer();
-      originalHeaders.I(iY());
+      originalHeaders.I(GetOtherHeaders());
       try {
         eJ(directDownload);
         // When resuming from a non-zero offset, an open-ended Range header is added. For example,
         // offset 1000 sends "Range: bytes=1000-". The original headers are restored afterwards.
         if (rct > 0L) {
-          headers.I(iY());
+          headers.I(GetOtherHeaders());
           if (headers.T() > 0 && !headers.ee("\r\n")) {
             headers.v("\r\n");
           }
           headers.v("Range: bytes=");
           headers.o(rct);
           headers.v("-\r\n");
-          QG(headers.M());
+          SetOtherHeaders(headers.M());
         }
         omitContentType = true;
         eu(directDownload);
         AL(url, 2, "", false);
       }
       finally {
-        QG(originalHeaders.M());
+        SetOtherHeaders(originalHeaders.M());
         mA();
       }
       W(uploadContent, directDownload);
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
       var timeout = tt();
       try {
         contentType.I(ig());
-        headers.I(iY());
+        headers.I(GetOtherHeaders());
         mR();
         er("application/octet-stream");
         N = true;
@@ -1410,7 +1410,7 @@ namespace CloudStorage {
         // throws.
         if (usedTempFile) eM(tempFile.M());
         er(contentType.M());
-        QG(headers.M());
+        SetOtherHeaders(headers.M());
         Qy(timeout);
         N = false;
         ResetRequestFlags();

@@ -71,11 +71,11 @@ namespace CloudStorage
             TextBuffer2 rangeBuffer = new TextBuffer2();
             // Keep the existing headers so the finally block can restore them.
             TextBuffer2 headerBuffer = new TextBuffer2();
-            headerBuffer.S(tC());
+            headerBuffer.S(GetOtherHeaders());
             try {
                 ResumeIfNeeded(overwrite);
                 if (StartByte > 0) {
-                    rangeBuffer.S(tC());
+                    rangeBuffer.S(GetOtherHeaders());
                     // Make sure the existing headers end with CRLF before the Range line is
                     // appended.
                     if (rangeBuffer.W() > 0 && !rangeBuffer.ee("\r\n")) {
@@ -85,7 +85,7 @@ namespace CloudStorage
                     rangeBuffer.v(@"Range: bytes=");
                     rangeBuffer.J(StartByte);
                     rangeBuffer.v("-\r\n");
-                    ih(rangeBuffer.K());
+                    SetOtherHeaders(rangeBuffer.K());
                 }
                 dwv = true;
                 BeginTransfer(overwrite);
@@ -94,7 +94,7 @@ namespace CloudStorage
             finally {
                 // Put the saved headers back even on failure, so the Range line never carries over
                 // to later requests.
-                ih(headerBuffer.K());
+                SetOtherHeaders(headerBuffer.K());
                 FinishTransfer();
             };
             await StartUploadAsync(dwi, overwrite);

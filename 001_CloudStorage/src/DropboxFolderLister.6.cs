@@ -157,7 +157,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // even when the upload throws.
     try {
       savedHeader.S(eV());
-      savedMetadata.S(tC());
+      savedMetadata.S(GetOtherHeaders());
       ClearLogs();
       LX("application/octet-stream");
       LogRequestResponse = true;
@@ -180,7 +180,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     } finally {
       if (isTempFile) DeleteFileQuietly(tempFile.K());
       LX(savedHeader.K());
-      ih(savedMetadata.K());
+      SetOtherHeaders(savedMetadata.K());
       iS(savedSetting);
       LogRequestResponse = false;
       ResetRequestState();

@@ -1064,13 +1064,13 @@ namespace CloudStorage {
 		headers.v(entry.I());
 		headers.v("\r\n");
 	}
-	base.ih(headers.K());
+	base.SetOtherHeaders(headers.K());
 }
  protected internal override void ResetRequestState()  {
 	base.ResetRequestState();
 	base.GB("");
 	base.LX("");
-	base.ih("");
+	base.SetOtherHeaders("");
 	base.SetLastRequestText("");
 }
  /// <summary>

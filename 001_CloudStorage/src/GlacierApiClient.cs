@@ -1314,7 +1314,7 @@ namespace CloudStorage
 				headers.v(header.I());
 				headers.v("\r\n");
 			}
-			ih(headers.K());
+			base.SetOtherHeaders(headers.K());
 		}
 		private async System.Threading.Tasks.Task BuildRequestBodyAsync()
 		{

@@ -58,8 +58,8 @@ namespace CloudStorage {
 		protected internal bool m { get { return accumulateResults; } set { accumulateResults = value; } }
 
 		/// <summary>Extra request header lines ("Name: value\r\n...").</summary>
-		public void QG(string headers) { otherHeaders = headers ?? ""; }
-		public string iY() { return otherHeaders; }
+		public void SetOtherHeaders(string headers) { otherHeaders = headers ?? ""; }
+		public string GetOtherHeaders() { return otherHeaders; }
 		public void er(string type) { SetContentType(type); }
 		public string ig() { return GetContentType(); }
 		public int tt() { return responseMode; }
@@ -118,7 +118,7 @@ namespace CloudStorage {
 		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) { OnChunkReceived(fragment, total); }
 		protected internal virtual void OnChunkReceived(ByteBuffer fragment, long total) { SendBufferedContent(fragment, total); }
 		protected internal virtual void SendBufferedContent(ByteBuffer fragment, long total) {
-			QG("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
+			SetOtherHeaders("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
 		public virtual void FireFragmentComplete(int fragment, int count, bool[] cancel) {

@@ -435,9 +435,9 @@ namespace CloudStorage
 			{
 				if (v.a())
 				{
-					 return this.tC() ?? "";
+					 return this.GetOtherHeaders() ?? "";
 				}
-				this.ih(v.e());
+				this.SetOtherHeaders(v.e());
 				return "";
 			}
 			else if (v.H("KerberosToken") && !v.a())

@@ -259,8 +259,8 @@ namespace CloudStorage {
 		private void iE(bool value) { allowPersistence = value; }
 		protected internal string eZ() { return h; }
 		protected internal void iV(string value) { h = value ?? ""; }
-		protected internal string tC() { return fpm; }
-		protected internal void ih(string value) { fpm = value ?? ""; }
+		protected internal string GetOtherHeaders() { return fpm; }
+		protected internal void SetOtherHeaders(string value) { fpm = value ?? ""; }
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
 		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>

@@ -92,7 +92,7 @@ await f(folderId, options);
 p("", folderId, query);
 // Saves the current headers before the If-Match line is added, so the finally block can put them
 // back.
-parentQuery.S(tC());
+parentQuery.S(base.GetOtherHeaders());
 try
 {
 // With the trash option set, the delete targets the item's /trash path.
@@ -100,10 +100,11 @@ if (options.bE()) {query.v("/trash");}
 // If-Match is sent only when the options hold a non-empty value for it.
 if (((CharsetHolder)this).W(options.v()) > 0) {headers.I("If-Match: %s\r\n", options.v());}
 if (mN(folderId)) {jR("recursive", "true");}
-ih(headers.K());
+base.SetOtherHeaders(headers.K());
 await this.T(query.K(), 6, "");
 }
-finally {ih(parentQuery.K());GE();
+finally {
+                base.SetOtherHeaders(parentQuery.K());GE();
 }
 }
 

@@ -126,7 +126,7 @@ namespace CloudStorage
                         // transfer, so headers changed during the chunked steps are put back on
                         // exit.
                         Owner.LX(HeaderBuilder.K());
-                        Owner.ih(ExtraHeaders.K());
+                        Owner.SetOtherHeaders(ExtraHeaders.K());
                         Owner.LogRequestResponse = false;
                         Owner.ResetRequestState();
                         // This passes back the value saved before a resumed stream upload set it
@@ -147,7 +147,7 @@ namespace CloudStorage
                     {
                         case StepStart:
                             HeaderBuilder.S(Owner.eV());
-                            ExtraHeaders.S(Owner.tC());
+                            ExtraHeaders.S(Owner.GetOtherHeaders());
                             Owner.ClearLogs();
                             Owner.LogRequestResponse = true;
                             BodyBuilder = new TextBuffer2();
@@ -306,7 +306,7 @@ namespace CloudStorage
                             {
                                 RequestHeaders.M("If-Match: %s\r\n", new object[] { Request.v() });
                             }
-                            Owner.ih(RequestHeaders.K());
+                            Owner.SetOtherHeaders(RequestHeaders.K());
                             Owner.LX("application/json");
                             if (Suspend(Owner.mI(DigestBuilder), 14, ref state, ref step)) return false;
                             break;

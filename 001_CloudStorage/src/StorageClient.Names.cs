@@ -84,8 +84,6 @@ namespace CloudStorage {
 		private void PrepareJsonBody() { K(); }
 		private void PrepareRequest() { K(); }
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
-		private string GetOtherHeaders() { return tC(); }
-		private void SetOtherHeaders(string value) { ih(value); }
 		private void SetContentType(string value) { LX(value); }
 		private void SetRequestUrl(string url) { LW(url); }
 		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }

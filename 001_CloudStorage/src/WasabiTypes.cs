@@ -132,7 +132,7 @@ namespace CloudStorage {
 				lines.Append(header.GetName()).Append(": ").Append(header.GetValue()).Append("\r\n");
 			}
 			lines.Append("Authorization: ").Append(authorization.GetText()).Append("\r\n");
-			ih(lines.ToString());
+			SetOtherHeaders(lines.ToString());
 			return base.SendChunkAsync(address.ToString(), expectedCode, data, length, flag);
 		}
 

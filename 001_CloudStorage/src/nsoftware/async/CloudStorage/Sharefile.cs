@@ -653,14 +653,14 @@ namespace nsoftware.@async.CloudStorage {
 		public string OtherHeaders {
 			get {
 				try {
-					return obj.tC();
+					return obj.GetOtherHeaders();
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
 
 			set {
 				try {
-					obj.ih(value);
+					obj.SetOtherHeaders(value);
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
