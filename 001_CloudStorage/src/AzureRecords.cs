@@ -20,7 +20,7 @@ namespace CloudStorage {
 		public int GetCode() { return code; }
 		public void SetCode(int value) { code = value; }
 		/// <summary>Writes the block id as the service takes it when block ids are encoded (EncodeBlockIds): base64 of its UTF-8 bytes.</summary>
-		public void CopyMessageTo(TextBuffer2 target) { target.S(System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(message))); }
+		public void CopyMessageTo(TextBuffer2 target) { target.Set(System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(message))); }
 	}
 
 	/// <summary>A page range of a page blob or a range of an Azure file: start, end, and whether it was cleared.</summary>

@@ -17,7 +17,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
     private void BuildRequestUrl(string url, global::CloudStorage.TextBuffer2 buffer)
     {
-          buffer.S(url);
+          buffer.Set(url);
           buffer.I();
           int queryStart;
           // Each entry of headers2 is also passed to jR before the address is built.
@@ -38,22 +38,22 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               global::CloudStorage.TextBuffer2 value = new global::CloudStorage.TextBuffer2();
 
               for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                  name.S(pairs.U(pairIndex));
+                  name.Set(pairs.U(pairIndex));
                   int separator = name.eM('=');
                   // A pair without '=' gets an empty value, and a pair whose value follows a
                   // leading '=' (an empty name) is dropped rather than added with no name.
-                  if (separator < 0 || !(separator < name.W()-1)) {
-                      value.D();
+                  if (separator < 0 || !(separator < name.Length()-1)) {
+                      value.Clear();
                   }
                   else if (separator > 0) {
-                      value.S(name.ek(separator + 1));
+                      value.Set(name.ek(separator + 1));
                       name.n(0, separator);
                   }
                   else {
                       continue;
                   }
 
-                  jR(name.K(), value.K());
+                  jR(name.GetText(), value.GetText());
               }
           }
 
@@ -62,9 +62,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
               // The first parameter opens the query with '?', and every later one is joined with
               // '&'.
-              buffer.r(paramIndex > 0 ? '&' : '?');
+              buffer.Append(paramIndex > 0 ? '&' : '?');
               buffer.eO(param.x());
-              buffer.r('=');
+              buffer.Append('=');
               buffer.eO(param.I());
           }
     }
@@ -82,27 +82,27 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       global::CloudStorage.Header header = null;
 
       // The stored text is split on CRLF, so a bare LF does not end a line.
-      lines.C(remoteFileId.K(), "\r\n");
+      lines.C(remoteFileId.GetText(), "\r\n");
       lines.M(true);
       while (lines.o()) {
-        line.S(lines.e());
+        line.Set(lines.e());
 
         int colon = line.eM(':');
         if (colon >= 0) {
           header = new global::CloudStorage.Header();
-          header.C(line.K(), colon);
+          header.C(line.GetText(), colon);
 
           line.eX(colon + 1);
           line.x();
 
-          header.e(line.K());
+          header.e(line.GetText());
           ico.Add(header);
         }
         else if (header != null) {
           line.x();
 
           header.l(" ");
-          header.l(line.K());
+          header.l(line.GetText());
         }
       }
     }
@@ -115,13 +115,13 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
           for (int headerIndex = 0; headerIndex < ico.Count; headerIndex++) {
               header = (global::CloudStorage.QueryParam)ico[headerIndex];
               // Each entry is written as "name: value" and ended with CRLF.
-              text.v(header.x());
-              text.v(": ");
-              text.v(header.I());
-              text.v("\r\n");
+              text.Append(header.x());
+              text.Append(": ");
+              text.Append(header.I());
+              text.Append("\r\n");
           }
 
-          base.SetOtherHeaders(text.K());
+          base.SetOtherHeaders(text.GetText());
     }
 
     #region LDR::DoReset
@@ -164,7 +164,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       // Each name answers a read when a() is true and returns "" after a write. APIURL and
       // APIVersion have no write branch, so a write to them falls through to base.G.
       if (request.H("APIURL") && request.a()) {
-        return apiUrl.K();
+        return apiUrl.GetText();
       }
 
       if (request.H("APIVersion") && request.a()) {
@@ -173,28 +173,28 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.H("ClientModifiedTime")) {
         if (request.a()) {
-          return sessionHeaders.K();
+          return sessionHeaders.GetText();
         }
 
         else {
-          sessionHeaders.S(request.U());
+          sessionHeaders.Set(request.U());
           return "";
         }
       }
 
       if (request.H("DownloadAuthToken")) {
         if (request.a()) {
-          return cwn.K();
+          return cwn.GetText();
         }
-        cwn.S(request.U());
+        cwn.Set(request.U());
         return "";
       }
 
       if (request.H("DownloadURL")) {
         if (request.a()) {
-          return cwo.K();
+          return cwo.GetText();
         }
-        cwo.S(request.U());
+        cwo.Set(request.U());
         return "";
       }
 
@@ -208,9 +208,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.H("IfRevision")) {
         if (request.a()) {
-          return responseBody.K();
+          return responseBody.GetText();
         }
-        responseBody.S(request.U());
+        responseBody.Set(request.U());
         return "";
       }
 
@@ -280,12 +280,12 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     private async Task AuthorizeAsync()
     {
       // Both values must be present before any request state is changed.
-      jy(bucketName.K(), "The ApplicationKeyId property must be set before calling this method.");
-      jy(bucketId.K(), "The ApplicationKey property must be set before calling this method.");
+      jy(bucketName.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+      jy(bucketId.GetText(), "The ApplicationKey property must be set before calling this method.");
       ig(0);
 
-      base.ir(bucketName.K());
-      base.@in(bucketId.K());
+      base.ir(bucketName.GetText());
+      base.@in(bucketId.GetText());
       authStage = -1;
       await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
       await FlushBuffersAsync();
@@ -312,13 +312,13 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         eh();
         parts = new global::CloudStorage.ObjectList2();
 
-        ics.D();
+        ics.Clear();
         // Parts are listed in pages of up to 1000 until ics comes back empty. The whole list must
         // be gathered first, because the SHA-1 array is written in listed order.
         do {
           await ProcessPartAsync(fileId, 1000, false, parts, ics);
         }
-        while (ics.W() > 0);
+        while (ics.Length() > 0);
 
         finishRequest = new global::CloudStorage.TextBuffer2();
         BuildApiUrl("b2_finish_large_file", finishRequest);
@@ -341,7 +341,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         await dud.Ln();
         await dud.LE();
 
-        await T(finishRequest.K(), 2, dud.r());
+        await T(finishRequest.GetText(), 2, dud.r());
 
         parts = null;
         finishRequest = null;
@@ -367,7 +367,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       // The file id goes in as a query parameter, so it must be added after BuildApiUrl.
       jR("fileId", fileId);
 
-      await T(request.K(), 1, "");
+      await T(request.GetText(), 1, "");
 
     }
 

@@ -17,19 +17,19 @@ namespace CloudStorage {
             await i("sourceFileId", sourceFileId);
             await f("destinationBucketId", destinationBucketId, 2);
             await i("fileName", fileName);
-            await f("range", icg.K(), 2);
+            await f("range", icg.GetText(), 2);
             // Metadata is replaced only when this flag is set and at least one of these three
             // sources holds something; otherwise the copy keeps the source file's metadata.
-            if (cwx && (cwl.W() > 0 || s.W() > 0 || cwf.Count > 0)) {
+            if (cwx && (cwl.Length() > 0 || s.Length() > 0 || cwf.Count > 0)) {
                 await i("metadataDirective", "REPLACE");
                 // Without an explicit content type, "b2/x-auto" is sent in its place.
-                await i("contentType", cwl.W() > 0 ? cwl.K() : "b2/x-auto");
+                await i("contentType", cwl.Length() > 0 ? cwl.GetText() : "b2/x-auto");
                 await g("fileInfo", false);
             } else {
                 await i("metadataDirective", "COPY");
             }
             await dud.LE();
-            await T(request.K(), 2, dud.r());
+            await T(request.GetText(), 2, dud.r());
             v("/json/fileId");
             return I();
         }
@@ -48,9 +48,9 @@ namespace CloudStorage {
             await i("sourceFileId", sourceFileId);
             await i("largeFileId", multipartFileId);
             await f("partNumber", partNumber);
-            await f("range", icg.K(), 2);
+            await f("range", icg.GetText(), 2);
             await dud.LE();
-            await T(request.K(), 2, dud.r());
+            await T(request.GetText(), 2, dud.r());
         }
         public async Task<string> CreateKeyAsync(string keyName, string capabilities, string bucketId, string allowedPrefix, long validDurationInSeconds) {
             await pd();
@@ -74,15 +74,15 @@ namespace CloudStorage {
             await f("bucketId", bucketId, 2);
             await f("namePrefix", allowedPrefix, 2);
             await dud.LE();
-            await T(request.K(), 2, dud.r());
+            await T(request.GetText(), 2, dud.r());
             // The result is the key id, a newline, then the key itself, for example "id\nsecret";
             // callers must split on the first newline.
             v("/json/applicationKeyId");
-            ics.S(I());
-            ics.r('\n');
+            ics.Set(I());
+            ics.Append('\n');
             v("/json/applicationKey");
-            ics.v(I());
-            return ics.K();
+            ics.Append(I());
+            return ics.GetText();
         }
         public async Task<string> CreateBucketAsync(string bucketName, string bucketType) {
             await pd();
@@ -98,7 +98,7 @@ namespace CloudStorage {
             await i("bucketType", bucketType);
             await g("bucketInfo", false);
             await dud.LE();
-            await T(request.K(), 2, dud.r());
+            await T(request.GetText(), 2, dud.r());
             // Returns the new bucket's id from the response.
             v("/json/bucketId");
             return I();

@@ -14,7 +14,7 @@ namespace CloudStorage
             TextBuffer2 Request = new TextBuffer2();
             W("b2_delete_key", Request);
             jR("applicationKeyId", KeyId);
-            await T(Request.K(), 1, "");
+            await T(Request.GetText(), 1, "");
         }
 
         // DeleteBucket method of the B2Api class.
@@ -26,7 +26,7 @@ namespace CloudStorage
             W("b2_delete_bucket", request);
             jR("accountId", cwb.e());
             jR("bucketId", BucketId);
-            await T(request.K(), 1, "");
+            await T(request.GetText(), 1, "");
         }
 
         // deleteFileVersion method of the B2Api class.
@@ -53,7 +53,7 @@ namespace CloudStorage
                     // written again before each send.
                     jR("fileName", FileName);
                     jR("fileId", fileVersions.U(index));
-                    await T(request.K(), 1, "");
+                    await T(request.GetText(), 1, "");
                 }
             }
             finally
@@ -80,7 +80,7 @@ namespace CloudStorage
                 W("b2_delete_file_version", request);
                 jR("fileName", fileInfo.F());
                 jR("fileId", FileId);
-                await T(request.K(), 1, "");
+                await T(request.GetText(), 1, "");
             }
             finally
             {
@@ -94,17 +94,17 @@ namespace CloudStorage
         {
             // With no account token, the download URL and download token must be set together or
             // not at all; an empty pair falls back to setup.
-            if(cxf.W() == 0)
+            if(cxf.Length() == 0)
             {
-                if(cwn.W() > 0 && cwo.W() == 0) throw new ApiException(202, "The DownloadURL config must be set if the DownloadAuthToken config is set.");
-                if(cwn.W() == 0 && cwo.W() > 0)
+                if(cwn.Length() > 0 && cwo.Length() == 0) throw new ApiException(202, "The DownloadURL config must be set if the DownloadAuthToken config is set.");
+                if(cwn.Length() == 0 && cwo.Length() > 0)
                 {
                     // Only the URL is set here, so one of these two values must be present before
                     // setup can supply the token.
-                    if(cwk.W() == 0 && cwj.W() == 0) throw new ApiException(202, "The DownloadAuthToken config must be set if the DownloadURL config is set.");
+                    if(cwk.Length() == 0 && cwj.Length() == 0) throw new ApiException(202, "The DownloadAuthToken config must be set if the DownloadURL config is set.");
                     await pW();
                 }
-                if(cwn.W() == 0 && cwo.W() == 0)
+                if(cwn.Length() == 0 && cwo.Length() == 0)
                 {
                     await pW();
                 }
@@ -113,21 +113,21 @@ namespace CloudStorage
             {
                 // With an account token present, a download URL is still required, because the
                 // request address is built from it.
-                if(cwo.W() == 0) throw new ApiException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
+                if(cwo.Length() == 0) throw new ApiException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
             }
             W(BucketName, "BucketName must be specified when calling this method.", true);
             W(FileName, "FileName must be specified when calling this method.", true);
             TextBuffer2 request = new TextBuffer2();
             // Builds the address as the download URL, then "/file/", the bucket name, "/" and the
             // file name.
-            request.S(cwo.K());
-            request.v("/file/");
+            request.Set(cwo.GetText());
+            request.Append("/file/");
             request.eO(BucketName);
-            request.r('/');
+            request.Append('/');
             request.eO(FileName);
             // A configured download token takes priority over the account token for this request.
-            if(cwn.W() > 0) P = 1;
-            await a(request.K(), (cwn.W() > 0) ? cwn.K() : cxf.K());
+            if(cwn.Length() > 0) P = 1;
+            await a(request.GetText(), (cwn.Length() > 0) ? cwn.GetText() : cxf.GetText());
         }
 
         // downloadFileById method of the B2Api class.
@@ -138,7 +138,7 @@ namespace CloudStorage
             TextBuffer2 request = new TextBuffer2();
             W("b2_download_file_by_id", request);
             jR("fileId", FileId);
-            await a(request.K(), cxf.K());
+            await a(request.GetText(), cxf.GetText());
         }
 
         // getBucket method of the B2Api class.
@@ -150,7 +150,7 @@ namespace CloudStorage
             W("b2_list_buckets", request);
             jR("accountId", cwb.e());
             jR("bucketId", BucketId);
-            await T(request.K(), 1, "");
+            await T(request.GetText(), 1, "");
             base.v("/json/buckets");
             // The listing is filtered by bucket id, so an empty result means the bucket does not
             // exist.
@@ -191,7 +191,7 @@ namespace CloudStorage
             jR("bucketId", AllowedBucketId);
             jR("fileNamePrefix", AllowedPrefix);
             jI("validDurationInSeconds", ValidityDuration);
-            await T(request.K(), 1, "");
+            await T(request.GetText(), 1, "");
             // Returns the token read from this response field.
             base.v("/json/authorizationToken");
             return I();
@@ -209,7 +209,7 @@ namespace CloudStorage
             W("b2_hide_file", request);
             jR("bucketId", BucketId);
             jR("fileName", FileName);
-            await T(request.K(), 1, "");
+            await T(request.GetText(), 1, "");
             base.v("/json/fileId");
             return I();
         }

@@ -8,7 +8,7 @@ namespace CloudStorage {
    W("b2_list_buckets",request);
    jR("accountId",cwb.e());
    jM("bucketId",cwb.M());
-   await T(request.K(),1,"");
+   await T(request.GetText(),1,"");
    // The bucket list is cleared before the response is parsed, so results from an earlier call are
    // replaced.
    cwd.Clear();
@@ -20,16 +20,16 @@ namespace CloudStorage {
    W("b2_list_keys",request);
    jR("accountId",cwb.e());
    r(cwt!=-1,"maxKeyCount",cwt);
-   jM("startApplicationKeyId",cwi.K());
-   await T(request.K(),1,"");
+   jM("startApplicationKeyId",cwi.GetText());
+   await T(request.GetText(),1,"");
    // The key list is cleared only on a fresh listing, or when no start key is held, so paged
    // results keep adding to the list.
-   if(!iby||cwi.W()==0)cwc.Clear();
+   if(!iby||cwi.Length()==0)cwc.Clear();
    await pY();
    bool hasMore = await a("/json/nextApplicationKeyId",true,cwi);
    // Once no next key ID comes back, the start marker is reset and the next call begins from the
    // first page.
-   if(!hasMore)cwi.D();
+   if(!hasMore)cwi.Clear();
   }
   internal async Task<string> StartLargeFileAsync(string bucketId,string fileName) {
    await pd();
@@ -43,10 +43,10 @@ namespace CloudStorage {
    await ((ClientBase)this).i("fileName",fileName);
    // When no content type is set, "b2/x-auto" is sent so the service picks the content type
    // itself.
-   await ((ClientBase)this).i("contentType",(cwl.W()>0?cwl.K():"b2/x-auto"));
+   await ((ClientBase)this).i("contentType",(cwl.Length()>0?cwl.GetText():"b2/x-auto"));
    await g("fileInfo",false);
    await dud.LE();
-   await T(request.K(),2,dud.r());
+   await T(request.GetText(),2,dud.r());
    ((ClientBase)this).v("/json/fileId");
    return I();
   }
@@ -68,11 +68,11 @@ namespace CloudStorage {
    }
    // ifRevisionIs is sent only when a revision is set, so the update applies only to that bucket
    // revision.
-   if(cwr.W()>0) {
+   if(cwr.Length()>0) {
     await ((ClientBase)this).m("ifRevisionIs",cwr.a());
    }
    await dud.LE();
-   await T(request.K(),2,dud.r());
+   await T(request.GetText(),2,dud.r());
   }
   internal async Task LookupBucketAsync(string bucketId) {
    await pd();
@@ -103,7 +103,7 @@ namespace CloudStorage {
    TextBuffer2 request = new TextBuffer2();
    W(operation,request);
    U(false,-1,false);
-   await p(request.K(),httpMethod,authToken,false);
+   await p(request.GetText(),httpMethod,authToken,false);
    await a(cwp,false);
    // A second request is built and sent only when S() reports true after the first response is
    // read.

@@ -12,11 +12,11 @@ namespace CloudStorage
         {
             // Stage 3 makes an auth-token error clear the resumable name and hash and raise 702.
             authStage = 3;
-            SetUploadUrl(resumableFileName.K());
+            SetUploadUrl(resumableFileName.GetText());
             AddRequestHeaderInt("X-Bz-Part-Number", resumablePartNumber);
             AddRequestHeader("X-Bz-Content-Sha1", fileName);
             await UploadPartAsync(
-                resumableUploadHash.K(),
+                resumableUploadHash.GetText(),
                 2,
                 Options.b(),
                 Options.r(),
@@ -43,12 +43,12 @@ namespace CloudStorage
             {
                 if (authStage == 0)
                 {
-                    GB(lastError.K());
+                    GB(lastError.GetText());
                 }
                 BuildRequestUrl(fileName, response);
                 ParseHeaders();
                 SerializeHeaders();
-                LW(response.K());
+                LW(response.GetText());
                 x(data, 0, length);
                 await SendWithRetryAsync(partIndex, isFinal);
             }
@@ -69,7 +69,7 @@ namespace CloudStorage
             r();
             try
             {
-                due.p(response.K());
+                due.p(response.GetText());
                 await due.LP();
                 due.C("/json/code");
                 log.I("Server Error [%s]", new object[1]
@@ -80,7 +80,7 @@ namespace CloudStorage
                 if (hasMessage)
                 {
                     if (!pJ())
-                        log.M(": %s", new object[1]
+                        log.AppendFormat(": %s", new object[1]
                         {
                             (object) I()
                         });
@@ -88,10 +88,10 @@ namespace CloudStorage
             }
             catch (Exception)
             {
-                log.n(response.r());
+                log.Append(response.GetText());
             }
-            if (log.eJ("bad_auth_token") ||
-                log.eJ("expired_auth_token"))
+            if (log.Contains("bad_auth_token") ||
+                log.Contains("expired_auth_token"))
             {
                 int errorCode = 700;
                 int authState = authStage;
@@ -100,29 +100,29 @@ namespace CloudStorage
                 switch (authState)
                 {
                 case 0:
-                    lastError.D();
+                    lastError.Clear();
                     break;
                 case 1:
                     errorCode = 701;
                     break;
                 case 3:
-                    resumableFileName.D();
-                    resumableUploadHash.D();
+                    resumableFileName.Clear();
+                    resumableUploadHash.Clear();
                     errorCode = 702;
                     break;
                 case 2:
                     errorCode = 702;
                     break;
                 }
-                throw new ApiException(errorCode, log.K());
+                throw new ApiException(errorCode, log.GetText());
             }
-            if (log.eJ("service_unavailable") &&
-                log.eJ("busy"))
-                throw new ApiException(702, log.K());
-            if (log.eJ("unauthorized") || log.eJ("unsupported"))
-                throw new ApiException(603, log.K());
+            if (log.Contains("service_unavailable") &&
+                log.Contains("busy"))
+                throw new ApiException(702, log.GetText());
+            if (log.Contains("unauthorized") || log.Contains("unsupported"))
+                throw new ApiException(603, log.GetText());
             // Every path ends in a throw, so this method never returns normally.
-            throw new ApiException(600, log.K());
+            throw new ApiException(600, log.GetText());
         }
     }
     //---------------------------------------------------------------

@@ -1274,7 +1274,7 @@ namespace CloudStorage {
 				B2Api c = Client;
 				TextBuffer2 nextName = new TextBuffer2();
 				TextBuffer2 nextId = new TextBuffer2();
-				nextName.S(BucketId);
+				nextName.Set(BucketId);
 				bool more;
 				do {
 					c.ResetRequestState();
@@ -1282,9 +1282,9 @@ namespace CloudStorage {
 					c.BuildApiUrl("b2_list_file_versions", url);
 					c.AddHeader("bucketId", BucketId2);
 					c.AddHeader("prefix", BucketId);
-					c.AddHeader("startFileName", nextName.K());
-					c.AddHeaderIfValue("startFileId", nextId.K());
-					await c.SendCommandAsync(url.K(), 1, "");
+					c.AddHeader("startFileName", nextName.GetText());
+					c.AddHeaderIfValue("startFileId", nextId.GetText());
+					await c.SendCommandAsync(url.GetText(), 1, "");
 					string path = "/json/files";
 					int count = 0;
 					if (c.ResponseJson.cU(path)) {
@@ -1296,7 +1296,7 @@ namespace CloudStorage {
 						if (c.Text(item + "/fileName") == BucketId) FileIds.b(c.Text(item + "/fileId"));
 					}
 					more = c.Text("/json/nextFileName") == BucketId && c.Text("/json/nextFileId").Length > 0;
-					if (more) nextId.S(c.Text("/json/nextFileId"));
+					if (more) nextId.Set(c.Text("/json/nextFileId"));
 				} while (more);
 				c.ResetRequestState();
 			}
@@ -1345,15 +1345,15 @@ namespace CloudStorage {
 				// answer's nextPartNumber ("" on the last page). A listing for the caller (IncludeStart) fires PartList and starts
 				// its list afresh unless it continues an accumulated listing.
 				B2Api c = Client;
-				if (IncludeStart && (!c.AccumulatePages || StartPartNumber.W() == 0)) Parts.Clear();
+				if (IncludeStart && (!c.AccumulatePages || StartPartNumber.Length() == 0)) Parts.Clear();
 				TextBuffer2 url = new TextBuffer2();
 				c.BuildApiUrl("b2_list_parts", url);
 				c.AddHeader("fileId", FileId);
 				c.AddHeaderIfInt(MaxPartCount > 0, "maxPartCount", MaxPartCount);
-				c.AddHeaderIfValue("startPartNumber", StartPartNumber.K());
-				await c.SendCommandAsync(url.K(), 1, "");
+				c.AddHeaderIfValue("startPartNumber", StartPartNumber.GetText());
+				await c.SendCommandAsync(url.GetText(), 1, "");
 				await c.ProcessListAsync(IncludeStart, Parts);
-				if (!await c.a("/json/nextPartNumber", true, StartPartNumber)) StartPartNumber.D();
+				if (!await c.a("/json/nextPartNumber", true, StartPartNumber)) StartPartNumber.Clear();
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
@@ -1398,9 +1398,9 @@ namespace CloudStorage {
 				c.accountState.SetAccountId(c.Text("/json/accountId"));
 				c.accountState.SetAllowedBucketId(c.Text("/json/allowed/bucketId"));
 				c.accountState.SetRecommendedPartSize(c.Number("/json/recommendedPartSize"));
-				c.lastError.S(c.Text("/json/authorizationToken"));
-				c.apiUrl.S(c.Text("/json/apiUrl"));
-				c.downloadUrl.S(c.Text("/json/downloadUrl"));
+				c.lastError.Set(c.Text("/json/authorizationToken"));
+				c.apiUrl.Set(c.Text("/json/apiUrl"));
+				c.downloadUrl.Set(c.Text("/json/downloadUrl"));
 				c.authStage = 0;
 				await Task.FromResult(0);
 			}
@@ -1689,9 +1689,9 @@ namespace CloudStorage {
 				TextBuffer2 url = new TextBuffer2();
 				c.BuildApiUrl(IsPartUpload ? "b2_get_upload_part_url" : "b2_get_upload_url", url);
 				c.AddHeader(IsPartUpload ? "fileId" : "bucketId", BucketOrFileId);
-				await c.SendCommandAsync(url.K(), 1, "");
-				UrlRequest.S(c.Text("/json/uploadUrl"));
-				TokenRequest.S(c.Text("/json/authorizationToken"));
+				await c.SendCommandAsync(url.GetText(), 1, "");
+				UrlRequest.Set(c.Text("/json/uploadUrl"));
+				TokenRequest.Set(c.Text("/json/authorizationToken"));
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
@@ -1738,27 +1738,27 @@ namespace CloudStorage {
 				// URL, and the file is finished; the result is its id.
 				B2Api c = Owner;
 				string fileId;
-				if (!c.DisableResume && c.resumableUploadId.W() > 0 && c.resumablePartNumber > 0) {
-					fileId = c.resumableUploadId.K();
+				if (!c.DisableResume && c.resumableUploadId.Length() > 0 && c.resumablePartNumber > 0) {
+					fileId = c.resumableUploadId.GetText();
 				} else {
 					fileId = await c.StartLargeFileAsync(remoteName, contentType);
-					c.resumableUploadId.S(fileId);
+					c.resumableUploadId.Set(fileId);
 					c.resumablePartNumber = 1;
-					c.resumableFileName.D();
-					c.resumableUploadHash.D();
+					c.resumableFileName.Clear();
+					c.resumableUploadHash.Clear();
 				}
 				if (c.FragmentBufferSize <= 0) {
 					long recommended = c.accountState.GetRecommendedPartSize();
 					c.FragmentBufferSize = (int)Math.Min(int.MaxValue, Math.Max(5242880L, recommended > 0 ? recommended : 104857600L));
 				}
-				if (c.resumableUploadHash.W() == 0 || c.resumableFileName.W() == 0) await c.BuildRequestAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
+				if (c.resumableUploadHash.Length() == 0 || c.resumableFileName.Length() == 0) await c.BuildRequestAsync(fileId, true, c.resumableUploadHash, c.resumableFileName);
 				c.StartByte = (long)(c.resumablePartNumber - 1) * c.FragmentBufferSize;
 				await c.TransferFileAsync(partOffset, c.bufferedData, "");
 				await c.FinishLargeFileAsync(fileId);
 				c.resumablePartNumber = 0;
-				c.resumableUploadId.D();
-				c.resumableFileName.D();
-				c.resumableUploadHash.D();
+				c.resumableUploadId.Clear();
+				c.resumableFileName.Clear();
+				c.resumableUploadHash.Clear();
 				return fileId;
 			}
 
@@ -1860,7 +1860,7 @@ namespace CloudStorage {
 					} catch (ApiException error) {
 						if (error.U() != 702 || attempt >= 3) throw;
 					}
-					await c.BuildRequestAsync(c.resumableUploadId.K(), true, c.resumableUploadHash, c.resumableFileName);
+					await c.BuildRequestAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
 				}
 			}
 

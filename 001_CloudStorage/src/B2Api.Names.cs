@@ -108,7 +108,7 @@ namespace CloudStorage {
 		/// <summary>Reads the value at a JSON path into value when it is there (and, with skipNull, not null).</summary>
 		private async Task<bool> a(string path, bool skipNull, TextBuffer2 value) {
 			if (!await l(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
-			value.S(I());
+			value.Set(I());
 			return true;
 		}
 		private Task<bool> GetKeyPropsAsync(string path, bool skipNull, TextView value) { return a(path, skipNull, value.Buffer); }
@@ -159,7 +159,7 @@ namespace CloudStorage {
 		private Task a(TextBuffer2 target, bool append) {
 			TextBuffer2 body = new TextBuffer2();
 			ReadBodyText(body);
-			if (append) target.v(body.K()); else target.S(body.K());
+			if (append) target.Append(body.GetText()); else target.Set(body.GetText());
 			return Task.FromResult(0);
 		}
 		private new void U(ObjectList2 list, string name, string value, bool allowDuplicates) { SetHeaderIn(list, name, value, allowDuplicates); }
@@ -181,7 +181,7 @@ namespace CloudStorage {
 				}
 				TextBuffer2 joined = new TextBuffer2();
 				WriteJoinedValues(capabilities, ",", joined);
-				key.r(joined.K());
+				key.r(joined.GetText());
 				key.n(Text(item + "/bucketId"));
 				key.D(Text(item + "/namePrefix"));
 				long expiration;
@@ -215,12 +215,12 @@ namespace CloudStorage {
 			private readonly TextBuffer2 text;
 			public TextView(TextBuffer2 text) { this.text = text; }
 			public TextBuffer2 Buffer { get { return text; } }
-			public int Length { get { return text.W(); } }
-			public string Value { get { return text.K(); } }
-			public string GetValue() { return text.K(); }
-			public void Set(string value) { text.S(value); }
-			public void Cat(string value) { text.v(value); }
-			public void Reset() { text.D(); }
+			public int Length { get { return text.Length(); } }
+			public string Value { get { return text.GetText(); } }
+			public string GetValue() { return text.GetText(); }
+			public void Set(string value) { text.Set(value); }
+			public void Cat(string value) { text.Append(value); }
+			public void Reset() { text.Clear(); }
 		}
 
 		/// <summary>The JSON body writer of the B2 calls: a property name given first (W) is the name of the next

@@ -92,77 +92,77 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		simpleUploadLimit = -1L;
 		isCancelled = false;
 		accountState.v();
-		apiUrl.D();
-		sessionToken.D();
+		apiUrl.Clear();
+		sessionToken.Clear();
 		headers.Clear();
-		bucketId.D();
-		bucketName.D();
-		lastError.D();
-		resumableFileName.D();
-		resumableUploadId.D();
-		resumableUploadHash.D();
+		bucketId.Clear();
+		bucketName.Clear();
+		lastError.Clear();
+		resumableFileName.Clear();
+		resumableUploadId.Clear();
+		resumableUploadHash.Clear();
 		files.Clear();
-		sessionHeaders.D();
-		uploadUrl.D();
-		uploadAuthToken.D();
-		auxiliaryValue.D();
-		auxiliaryValue2.D();
+		sessionHeaders.Clear();
+		uploadUrl.Clear();
+		uploadAuthToken.Clear();
+		auxiliaryValue.Clear();
+		auxiliaryValue2.Clear();
 		bufferedData.l();
-		fileName.D();
+		fileName.Clear();
 		partList.Clear();
-		responseBody.D();
+		responseBody.Clear();
 		pendingParts.Clear();
-		fileId.D();
+		fileId.Clear();
 		this.metadata.Clear();
-		contentType.D();
+		contentType.Clear();
 		headers2.Clear();
-		remoteFileId.D();
-		targetPath.D();
+		remoteFileId.Clear();
+		targetPath.Clear();
 	}
 	public AccountState GetAccountState() {
 		return accountState;
 	}
 	public String GetSessionToken() {
-		return sessionToken.K();
+		return sessionToken.GetText();
 	}
 	public void SetSessionToken(String value) {
-		sessionToken.S(value);
+		sessionToken.Set(value);
 	}
 	public ObjectList2 GetHeaders() {
 		return headers;
 	}
 	public String GetBucketId() {
-		return bucketId.K();
+		return bucketId.GetText();
 	}
 	public void SetBucketId(String value) {
 		// The comparison runs against the stored id before it is overwritten. Once raised,
 		// isInconsistent stays true until Reset, the only place in this class that lowers it.
-		if (bucketId.W() > 0 && !bucketId.Z(value)) isInconsistent = true;
-		bucketId.S(value);
+		if (bucketId.Length() > 0 && !bucketId.Z(value)) isInconsistent = true;
+		bucketId.Set(value);
 	}
 	public String GetBucketName() {
-		return bucketName.K();
+		return bucketName.GetText();
 	}
 	public void SetBucketName(String value) {
 		// Same rule as SetBucketId, applied to the bucket name. Both setters share the one
 		// isInconsistent flag.
-		if (bucketName.W() > 0 && !bucketName.Z(value)) isInconsistent = true;
-		bucketName.S(value);
+		if (bucketName.Length() > 0 && !bucketName.Z(value)) isInconsistent = true;
+		bucketName.Set(value);
 	}
 	public ObjectList2 GetFiles() {
 		return files;
 	}
 	public String GetUploadUrl() {
-		return uploadUrl.K();
+		return uploadUrl.GetText();
 	}
 	public void SetUploadUrl2(String value) {
-		uploadUrl.S(value);
+		uploadUrl.Set(value);
 	}
 	public String GetUploadAuthToken() {
-		return uploadAuthToken.K();
+		return uploadAuthToken.GetText();
 	}
 	public void SetUploadAuthToken(String value) {
-		uploadAuthToken.S(value);
+		uploadAuthToken.Set(value);
 	}
 	public byte[] GetBufferedData() {
 		return bufferedData.b();
@@ -171,10 +171,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		bufferedData.I(value);
 	}
 	public String GetFileName() {
-		return fileName.K();
+		return fileName.GetText();
 	}
 	public void SetFileName(String value) {
-		fileName.S(value);
+		fileName.Set(value);
 	}
 	public ObjectList2 GetPartList() {
 		return partList;
@@ -217,25 +217,25 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		return pendingParts;
 	}
 	public String GetRemoteFileId() {
-		return remoteFileId.K();
+		return remoteFileId.GetText();
 	}
 	public void SetRemoteFileId(String value) {
-		remoteFileId.S(value);
+		remoteFileId.Set(value);
 	}
 	public String GetFileId() {
-		return fileId.K();
+		return fileId.GetText();
 	}
 	public void SetFileId(String value) {
-		fileId.S(value);
+		fileId.Set(value);
 	}
 	public ObjectList2 GetFileSizes() {
 		return this.metadata;
 	}
 	public String GetContentType() {
-		return contentType.K();
+		return contentType.GetText();
 	}
 	public void SetContentType(String value) {
-		contentType.S(value);
+		contentType.Set(value);
 	}
 	public ObjectList2 GetLargeFileSha1s() {
 		return headers2;
@@ -245,10 +245,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// anything else writing RangeHeader changes what this getter returns.
 	/// </summary>
 	public String GetSha1Value() {
-		return RangeHeader.K();
+		return RangeHeader.GetText();
 	}
 	public void SetSha1Value(String value) {
-		RangeHeader.S(value);
+		RangeHeader.Set(value);
 	}
 	/// <summary>
 	/// Returns an empty string, meaning nothing to resume, unless resumablePartNumber is positive
@@ -258,20 +258,20 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// "U&lt;#[|]#&gt;3&lt;#[|]#&gt;H&lt;#[|]#&gt;N" with hash H and name N.
 	/// </summary>
 	public String GetResumableUploadState() {
-		if (resumablePartNumber <= 0 || resumableUploadId.W() == 0) return "";
+		if (resumablePartNumber <= 0 || resumableUploadId.Length() == 0) return "";
 		else {
 			ExtraBuffer.eG(resumableUploadId);
-			ExtraBuffer.v("<#[|]#>");
-			ExtraBuffer.M(resumablePartNumber);
+			ExtraBuffer.Append("<#[|]#>");
+			ExtraBuffer.AppendInt(resumablePartNumber);
 			// Hash and file name are written together or not at all, so the result always has two
 			// or four fields. Those are exactly the two counts SetResumableUploadState accepts.
-			if (resumableUploadHash.W() > 0 && resumableFileName.W() > 0) {
-				ExtraBuffer.v("<#[|]#>");
-				ExtraBuffer.v(resumableUploadHash.K());
-				ExtraBuffer.v("<#[|]#>");
-				ExtraBuffer.v(resumableFileName.K());
+			if (resumableUploadHash.Length() > 0 && resumableFileName.Length() > 0) {
+				ExtraBuffer.Append("<#[|]#>");
+				ExtraBuffer.Append(resumableUploadHash.GetText());
+				ExtraBuffer.Append("<#[|]#>");
+				ExtraBuffer.Append(resumableFileName.GetText());
 			}
-			return ExtraBuffer.K();
+			return ExtraBuffer.GetText();
 		}
 	}
 	/// <summary>
@@ -282,15 +282,15 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		StringList2 parts = new StringList2();
 		ParseValues(value, "<#[|]#>", parts);
 		if (parts.U() != 2 && !(parts.U() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
-		resumableUploadId.S(parts.U(0));
+		resumableUploadId.Set(parts.U(0));
 		resumablePartNumber = parts.l(1);
 		// The part number must be positive; zero or a negative number is rejected. This matches
 		// the getter, which treats a non-positive part number as no saved state.
 		if (!(resumablePartNumber > 0)) throw new ApiException(202, "Invalid ResumableUploadState value.");
 		// Only a four-field value touches the hash and file name.
 		if (parts.U() == 4) {
-			resumableUploadHash.S(parts.U(2));
-			resumableFileName.S(parts.U(3));
+			resumableUploadHash.Set(parts.U(2));
+			resumableFileName.Set(parts.U(3));
 		}
 	}
 	public long GetSimpleUploadLimit() {
@@ -303,10 +303,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		simpleUploadLimit = value;
 	}
 	public String GetTargetPath() {
-		return targetPath.K();
+		return targetPath.GetText();
 	}
 	public void SetTargetPath(String value) {
-		targetPath.S(value);
+		targetPath.Set(value);
 	}
 	/// <summary>
 	/// Every async entry below follows one pattern: a fresh state machine per call, its owner set
@@ -623,11 +623,11 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// operation. The caller's buffer receives the result, so no new buffer is made per request.
 	/// </summary>
 	private void BuildApiUrl(String operation, TextBuffer2 url) {
-		url.S(apiUrl.K());
-		url.v("/b2api/");
-		url.v("v2");
-		url.r('/');
-		url.v(operation);
+		url.Set(apiUrl.GetText());
+		url.Append("/b2api/");
+		url.Append("v2");
+		url.Append('/');
+		url.Append(operation);
 	}
 	private System.Threading.Tasks.Task ValidateUploadAsync(String bucket, String name) {
 		SetRangeState machine = new SetRangeState();

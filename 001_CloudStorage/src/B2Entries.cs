@@ -140,7 +140,7 @@ namespace CloudStorage {
 					format.Append('\'').Append(c).Append('\'');
 				}
 			}
-			output.S(time.ToString(format.ToString(), CultureInfo.InvariantCulture));
+			output.Set(time.ToString(format.ToString(), CultureInfo.InvariantCulture));
 		}
 	}
 }

@@ -163,29 +163,29 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.H("BlockListStringSeparator")) {
       if (request.a()) {
-        return blockListSeparator.K();
+        return blockListSeparator.GetText();
       }
-      blockListSeparator.S(request.U());
+      blockListSeparator.Set(request.U());
       return "";
     }
     if (request.H("CopyId") && request.a()) {
-      return copyId.K();
+      return copyId.GetText();
     }
     if (request.H("CopyProgress") && request.a()) {
-      return copyProgress.K();
+      return copyProgress.GetText();
     }
     if (request.H("CopyStatus") && request.a()) {
-      return copyStatus.K();
+      return copyStatus.GetText();
     }
     if (request.H("CopySourceURL")) {
       if (request.a()) {
-        return EncryptionIvBuffer.K();
+        return EncryptionIvBuffer.GetText();
       }
-      EncryptionIvBuffer.S(request.U());
+      EncryptionIvBuffer.Set(request.U());
       return "";
     }
     if (request.H("CopyStatusDesc") && request.a()) {
-      return copyStatusDescription.K();
+      return copyStatusDescription.GetText();
     }
     if (request.H("EncodeBlockIds")) {
       if (request.a()) {
@@ -203,9 +203,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.H("IfMatch")) {
       if (request.a()) {
-        return ifMatch.K();
+        return ifMatch.GetText();
       }
-      ifMatch.S(request.U());
+      ifMatch.Set(request.U());
       return "";
     }
     if (request.H("IncludeSnapshots")) {
@@ -265,9 +265,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.H("PreviousSnapshot")) {
       if (request.a()) {
-        return continuationToken.K();
+        return continuationToken.GetText();
       }
-      continuationToken.S(request.U());
+      continuationToken.Set(request.U());
       return "";
     }
     if (request.H("SendMetadata")) {
@@ -300,9 +300,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.H("SharedAccessSignature")) {
       if (request.a()) {
-        return etagCondition.K();
+        return etagCondition.GetText();
       }
-      etagCondition.S(request.U());
+      etagCondition.Set(request.U());
       return "";
     }
     if (request.H("SimpleUploadLimit")) {
@@ -321,9 +321,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     if (request.H("DateFormat")) {
       if (request.a()) {
-        return dateFormat.K();
+        return dateFormat.GetText();
       }
-      dateFormat.S(request.U());
+      dateFormat.Set(request.U());
       return "";
     }
     // Credential properties are answered by the credentials object and never reach the base class.
@@ -349,15 +349,15 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.K(), destBlob, uri);
+    BuildBlobUri(blobPath.GetText(), destBlob, uri);
 
     AddHeader("comp", "copy");
     AddHeader("copyid", copyId);
     ((TransferBase)this).AddRequestHeader("x-ms-copy-action", "abort");
     // The lease header is sent only when a lease id is set.
-    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
 
-    await ((TransferBase)this).SendCommandAsync(uri.K(), 5, "");
+    await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
   }
 
   public async Task AddBlockListEntryAsync(string id, int blockListType)
@@ -394,13 +394,13 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     ThrowIfEmpty(blobName, "AppendBlob must be specified when calling this method.", true);
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.K(), blobName, uri);
+    BuildBlobUri(blobPath.GetText(), blobName, uri);
 
     AddHeader("comp", "appendblock");
-    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
-    AddRequestHeaderIfNotEmpty("If-Match", ifMatch.K());
+    AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
+    AddRequestHeaderIfNotEmpty("If-Match", ifMatch.GetText());
 
-    await ExecuteRequestAsync(uri.K(), false);
+    await ExecuteRequestAsync(uri.GetText(), false);
   }
 
   public async Task RefreshCredentialsAsync()
@@ -412,7 +412,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void EnsureContainerSet()
   {
     // An empty container path raises 604. Every blob operation here depends on it.
-    if (blobPath.W() == 0)
+    if (blobPath.Length() == 0)
       throw new ApiException(604, "The Container property must be set before calling this method.");
   }
 
@@ -435,7 +435,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   {
     if (base.W(this.GetEtagCondition()) > 0) {
       TextBuffer2 signature = new TextBuffer2();
-      signature.S(this.GetEtagCondition());
+      signature.Set(this.GetEtagCondition());
       int pos = signature.eM('?');
       // A signature that contains '?' is cut at the character after it, so only its query part is
       // appended.
@@ -446,8 +446,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       pos = url.eM('?');
       // The url gets '?' if it has no query yet, and '&' otherwise. For example, "/c/b" becomes
       // "/c/b?sv=..." and "/c/b?comp=copy" becomes "/c/b?comp=copy&sv=...".
-      url.v(pos == -1 ? "?" : "&");
-      url.v(signature.K());
+      url.Append(pos == -1 ? "?" : "&");
+      url.Append(signature.GetText());
     }
   }
 
@@ -457,7 +457,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   /// </summary>
   private void BuildQueryString(string url, TextBuffer2 result)
   {
-    result.S(url);
+    result.Set(url);
     result.x();
 
     int queryStart = result.eM('?');
@@ -470,29 +470,29 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       TextBuffer2 name = new TextBuffer2();
       TextBuffer2 value = new TextBuffer2();
       for (int index = 0; index < pairs.U(); index++) {
-        name.S(pairs.U(index));
+        name.Set(pairs.U(index));
         int eq = name.eM('=');
         // A pair with no '=' or nothing after it is added with an empty value.
-        if (eq < 0 || eq >= name.W() - 1) {
-          value.D();
+        if (eq < 0 || eq >= name.Length() - 1) {
+          value.Clear();
         } else if (eq > 0) {
-          value.S(name.ek(eq + 1));
+          value.Set(name.ek(eq + 1));
           value.T();
           name.n(0, eq);
         } else {
           // A pair whose name is empty, such as "=x", is dropped.
           continue;
         }
-        AddHeader(name.K(), value.K());
+        AddHeader(name.GetText(), value.GetText());
       }
     }
 
     for (int index = 0; index < AdditionalHeaders.Count; index++) {
       QueryParam param = (QueryParam)AdditionalHeaders[index];
       // The first parameter opens the query with '?', and the rest are joined with '&'.
-      result.r(index > 0 ? '&' : '?');
+      result.Append(index > 0 ? '&' : '?');
       result.eO(param.x());
-      result.r('=');
+      result.Append('=');
       result.eO(param.I());
     }
   }
@@ -505,26 +505,26 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void ParseResponseHeaders()
   {
     TextBuffer2 line = new TextBuffer2();
-    ((TransferBase)this).AddRequestHeader("x-ms-version", apiVersion.K());
+    ((TransferBase)this).AddRequestHeader("x-ms-version", apiVersion.GetText());
 
     HeaderParser2 parser = new HeaderParser2();
     Header header = null;
-    parser.C(delimiter.K(), "\r\n");
+    parser.C(delimiter.GetText(), "\r\n");
     parser.M(true);
     while (parser.o()) {
-      line.S(parser.e());
+      line.Set(parser.e());
       int colon = line.eM(':');
       if (colon >= 0) {
         header = new Header();
-        header.C(line.K(), colon);
+        header.C(line.GetText(), colon);
         line.eX(colon + 1);
         line.x();
-        header.e(line.K());
+        header.e(line.GetText());
         ico.Add(header);
       } else if (header != null) {
         line.x();
         header.l(" ");
-        header.l(line.K());
+        header.l(line.GetText());
       }
     }
   }
@@ -534,19 +534,19 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // The signing value is chosen in this order: a set copySource, then a value from the
     // credentials object, then a shared-key signature built from the method, the headers and the
     // account key.
-    if (copySource.W() == 0) {
+    if (copySource.Length() == 0) {
       if (base.W(credentials.M()) > 0) {
         base.GB(credentials.M());
       } else {
         TextBuffer2 cns = new TextBuffer2();
         TextBuffer2 cnf = new TextBuffer2();
         this.WriteHttpMethod(cod, cns);
-        requestSigner.R(accountHost.K(), accountKey.K());
-        requestSigner.W(cns.K(), cne, AdditionalHeaders, ico, cnf);
-        base.GB(cnf.K());
+        requestSigner.R(accountHost.GetText(), accountKey.GetText());
+        requestSigner.W(cns.GetText(), cne, AdditionalHeaders, ico, cnf);
+        base.GB(cnf.GetText());
       }
     } else {
-      base.GB(copySource.K());
+      base.GB(copySource.GetText());
     }
   }
 
@@ -555,12 +555,12 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     TextBuffer2 text = new TextBuffer2();
     for (int index = 0; index < ico.Count; index++) {
       QueryParam header = (QueryParam)ico[index];
-      text.v(header.x());
-      text.v(": ");
-      text.v(header.I());
-      text.v("\r\n");
+      text.Append(header.x());
+      text.Append(": ");
+      text.Append(header.I());
+      text.Append("\r\n");
     }
-    base.SetOtherHeaders(text.K());
+    base.SetOtherHeaders(text.GetText());
   }
 
   protected internal override void ResetRequest()
@@ -586,17 +586,17 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // A formatting failure is ignored, so the message may hold only part of the text.
     try {
       message.I("Server Error [%s]: ", new object[]{errorCode});
-      message.v(this.LO(te()));
+      message.Append(this.LO(te()));
     } catch (Exception) {
     }
 
     // If nothing was written to the message, no exception is raised. An "AuthenticationFailed"
     // message maps to 603, and every other error maps to 600.
-    if (message.W() > 0) {
-      if (message.eJ("AuthenticationFailed")) {
-        throw new ApiException(603, message.K());
+    if (message.Length() > 0) {
+      if (message.Contains("AuthenticationFailed")) {
+        throw new ApiException(603, message.GetText());
       }
-      throw new ApiException(600, message.K());
+      throw new ApiException(600, message.GetText());
     }
   }
 }

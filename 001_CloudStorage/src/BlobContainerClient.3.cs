@@ -12,18 +12,18 @@ namespace CloudStorage{
 			request = new TextBuffer2();
 			U("", "", request);
 			AddHeader("comp", "list");
-			AddHeaderIfValue("marker", clx.K());
-			AddHeaderIfValue("prefix", cmm.K());
+			AddHeaderIfValue("marker", clx.GetText());
+			AddHeaderIfValue("prefix", cmm.GetText());
 			AddHeaderIfInt(cmk > 0, "maxresults", (int)(cmk));
     
 			AddHeaderIf(cmj, "include", "metadata");
-			await ((TransferBase)(this)).SendCommandAsync(request.K(), 1, "");
+			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
 			// Results accumulate across pages only when enabled and a continuation marker is
 			// present; otherwise the first page clears the list.
-			if(!(AccumulatePages) || clx.W() == 0){O.Clear();}
+			if(!(AccumulatePages) || clx.Length() == 0){O.Clear();}
 			await fm();
 			// With no NextMarker in the response the marker is cleared, which marks the last page.
-			if(!(await C("/EnumerationResults/NextMarker", clx))){clx.D();}
+			if(!(await C("/EnumerationResults/NextMarker", clx))){clx.Clear();}
 		}
     
 		public async Task GetBlockListAsync(string blobName, int listType){
@@ -34,19 +34,19 @@ namespace CloudStorage{
 			ThrowIfEmpty(blobName, "BlockBlob must be specified when calling this method.", true);
 			// The list type is checked only without a snapshot, because a snapshot request never
 			// sends blocklisttype.
-			if(cmv.W() == 0 && (listType < 0 || listType > 2)){throw new ApiException(202, "BlockListType must be 0, 1, or 2.");}
+			if(cmv.Length() == 0 && (listType < 0 || listType > 2)){throw new ApiException(202, "BlockListType must be 0, 1, or 2.");}
 			request = new TextBuffer2();
-			U(clw.K(), blobName, request);
+			U(clw.GetText(), blobName, request);
 			AddHeader("comp", "blocklist");
-			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.K());
+			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());
     
-			if(cmv.W() > 0){
-				AddHeader("snapshot", cmv.K());
+			if(cmv.Length() > 0){
+				AddHeader("snapshot", cmv.GetText());
 			}else{
 				M(listType, true, ExtraBuffer);
-				AddHeader("blocklisttype", ExtraBuffer.K());
+				AddHeader("blocklisttype", ExtraBuffer.GetText());
 			}
-			await ((TransferBase)(this)).SendCommandAsync(request.K(), 1, "");
+			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
 			await fg();
 		}
     
@@ -57,12 +57,12 @@ namespace CloudStorage{
     
 			fk();
 			request = new TextBuffer2();
-			U(clw.K(), "", request);
+			U(clw.GetText(), "", request);
 			AddHeader("restype", "container");
 			AddHeader("comp", "list");
-			AddHeaderIfValue("marker", clu.K());
-			AddHeaderIfValue("prefix", cmm.K());
-			AddHeaderIfValue("delimiter", clt.K());
+			AddHeaderIfValue("marker", clu.GetText());
+			AddHeaderIfValue("prefix", cmm.GetText());
+			AddHeaderIfValue("delimiter", clt.GetText());
 			AddHeaderIfInt(cmk > 0, "maxresults", (int)(cmk));
 			include = new StringList2();
 			if(cmf){include.b("deleted");}
@@ -71,14 +71,14 @@ namespace CloudStorage{
 			if(cmg){include.b("uncommittedblobs");}
 			// Flags are joined with commas, and an empty list leaves the include parameter out.
 			WriteJoinedValues(include, ",", ExtraBuffer);
-			AddHeaderIfValue("include", ExtraBuffer.K());
-			await ((TransferBase)(this)).SendCommandAsync(request.K(), 1, "");
+			AddHeaderIfValue("include", ExtraBuffer.GetText());
+			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
 			// Same paging rule as for containers, applied to both the blob list and the prefix
 			// list.
-			if(!(AccumulatePages) || clu.W() == 0){m.Clear();}
-			if(!(cmw) || clu.W() == 0){cmn.Y();}
+			if(!(AccumulatePages) || clu.Length() == 0){m.Clear();}
+			if(!(cmw) || clu.Length() == 0){cmn.Y();}
 			await mZ();
-			if(!(await C("/EnumerationResults/NextMarker", clu))){clu.D();}
+			if(!(await C("/EnumerationResults/NextMarker", clu))){clu.Clear();}
 		}
     
 		public async Task GetPageRangesAsync(string blobName){
@@ -88,19 +88,19 @@ namespace CloudStorage{
 			fk();
 			ThrowIfEmpty(blobName, "PageBlob must be specified when calling this method.", true);
 			request = new TextBuffer2();
-			U(clw.K(), blobName, request);
+			U(clw.GetText(), blobName, request);
 			AddHeader("comp", "pagelist");
-			AddHeaderIfValue("snapshot", cmv.K());
-			AddHeaderIfValue("prevsnapshot", cmo.K());
-			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.K());
-			AddRequestHeaderIfNotEmpty("If-Match", a.K());
+			AddHeaderIfValue("snapshot", cmv.GetText());
+			AddHeaderIfValue("prevsnapshot", cmo.GetText());
+			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());
+			AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 			// The range is sent only when one is set, prefixed with "bytes=".
-			if(RangeHeader.W() > 0){
-				ExtraBuffer.S("bytes=");
-				ExtraBuffer.v(RangeHeader.K());
-				AddRequestHeaderIfNotEmpty("x-ms-range", ExtraBuffer.K());
+			if(RangeHeader.Length() > 0){
+				ExtraBuffer.Set("bytes=");
+				ExtraBuffer.Append(RangeHeader.GetText());
+				AddRequestHeaderIfNotEmpty("x-ms-range", ExtraBuffer.GetText());
 			}
-			await ((TransferBase)(this)).SendCommandAsync(request.K(), 1, "");
+			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
 			fO();
 		}
     
@@ -126,11 +126,11 @@ namespace CloudStorage{
 				request = new TextBuffer2();
 				blobProperties = new RequestContext();
 				uploadOptions = new ObjectList2();
-				AddRequestHeaderIfNotEmpty("If-Match", a.K());
+				AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 				// The pending request headers are moved aside so the properties lookup below runs
 				// without them, then put back afterwards.
 				request.eG(cmy);
-				cmy.D();
+				cmy.Clear();
 				// A failed properties lookup is ignored, so the commit still goes ahead when the
 				// blob does not exist yet.
 				try{
@@ -144,16 +144,16 @@ namespace CloudStorage{
 				if(((CharsetHolder)(this)).W(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
 				py(sourceName);
 				blockListRequest = new TextBuffer2();
-				U(clw.K(), blobName, blockListRequest);
+				U(clw.GetText(), blobName, blockListRequest);
 				AddHeader("comp", "blocklist");
 				// The ETag from the properties lookup is preferred over the caller's If-Match
 				// value, so the commit fails if the blob changed in between.
-				AddRequestHeaderIfNotEmpty("If-Match", ((CharsetHolder)(this)).W(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.K());
+				AddRequestHeaderIfNotEmpty("If-Match", ((CharsetHolder)(this)).W(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.GetText());
 				pm(cmr ? k : uploadOptions);
-				if(blobProperties.IsReady()){AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.K());}
+				if(blobProperties.IsReady()){AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());}
 				// Stored blob properties are carried over only when the caller set no x-ms-blob-
 				// header, so explicit values always win.
-				if(!(cmy.eJ("x-ms-blob-"))){
+				if(!(cmy.Contains("x-ms-blob-"))){
 					AddRequestHeaderIfNotEmpty("x-ms-blob-cache-control", blobProperties.GetCategory());
 					AddRequestHeaderIfNotEmpty("x-ms-blob-content-disposition", blobProperties.GetVersion());
 					AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", blobProperties.GetSource());
@@ -169,14 +169,14 @@ namespace CloudStorage{
 					M(block.GetCode(), false, blockRequest);
 					if(cmc){
 						block.CopyMessageTo(ExtraBuffer);
-						await S(blockRequest.K(), ExtraBuffer.K());
+						await S(blockRequest.GetText(), ExtraBuffer.GetText());
 					}else{
-						await S(blockRequest.K(), block.GetMessage());
+						await S(blockRequest.GetText(), block.GetMessage());
 					}
 				}
 				await X.Z();
 				await X.I();
-				await ((TransferBase)(this)).SendCommandAsync(blockListRequest.K(), 5, X.g());
+				await ((TransferBase)(this)).SendCommandAsync(blockListRequest.GetText(), 5, X.g());
 			}finally{
 				LogRequestResponse = false;
 				ResetRequestState();
@@ -189,7 +189,7 @@ namespace CloudStorage{
 			ThrowIfEmpty(blobName, "BlockBlob must be specified when calling this method.", true);
 			CheckNotEmpty(blockId, "BlockId must be specified when calling this method.");
 			await q(blobName, blockId, ExtraBuffer, (ByteBuffer2)(null));
-			return ExtraBuffer.K();
+			return ExtraBuffer.GetText();
 		}
     
 		public async Task WritePageAsync(string blobName, long writeOffset){
@@ -205,22 +205,22 @@ namespace CloudStorage{
 			ValidateLocalFileReadable();
 			length = GetUploadSize(cls);
 			request = new TextBuffer2();
-			U(clw.K(), blobName, request);
+			U(clw.GetText(), blobName, request);
 			AddHeader("comp", "page");
 			((TransferBase)(this)).AddRequestHeader("x-ms-page-write", "update");
 			// The range is inclusive at both ends, so a 1024-byte upload at offset 512 sends
 			// "bytes=512-1535".
 			ExtraBuffer.I("bytes=%lld-%lld", new object[]{writeOffset, writeOffset + length - 1});
-			((TransferBase)(this)).AddRequestHeader("x-ms-range", ExtraBuffer.K());
-			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.K());
-			AddRequestHeaderIfNotEmpty("If-Match", a.K());
-			await D(request.K(), false);
+			((TransferBase)(this)).AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
+			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());
+			AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
+			await D(request.GetText(), false);
 		}
 		public async Task LeaseAsync(string resourceName, int leaseAction, string proposedLeaseId, int duration){
 			if(leaseAction < 0 || leaseAction > 4){throw new ApiException(202, "LeaseAction must be 0, 1, 2, 3, or 4.");}
 			// Renew, change and release all act on an existing lease, so the stored lease ID is
 			// required for them.
-			if(leaseAction >= 1 && leaseAction <= 3 && cmi.W() == 0){throw new ApiException(202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");}
+			if(leaseAction >= 1 && leaseAction <= 3 && cmi.Length() == 0){throw new ApiException(202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");}
 			if(leaseAction == 2 && ((CharsetHolder)(this)).W(proposedLeaseId) == 0){throw new ApiException(202, "When LeaseAction is 2, NewLeaseId must be specified.");}
 			// A new lease lasts 15 to 60 seconds, or -1 for infinite; a break period may be 0 to
 			// 60, or -1 to leave the header out.
@@ -230,34 +230,34 @@ namespace CloudStorage{
 				TextBuffer2 request;
     
 				request = new TextBuffer2();
-				U(clw.K(), resourceName, request);
+				U(clw.GetText(), resourceName, request);
 				AddHeader("comp", "lease");
 				M(leaseAction, ExtraBuffer);
-				((TransferBase)(this)).AddRequestHeader("x-ms-lease-action", ExtraBuffer.K());
+				((TransferBase)(this)).AddRequestHeader("x-ms-lease-action", ExtraBuffer.GetText());
 				// An empty resource name targets the container's lease, which takes the container
 				// restype instead of an If-Match condition.
 				if(((CharsetHolder)(this)).W(resourceName) == 0){
 					AddHeader("restype", "container");
 				}else{
-					AddRequestHeaderIfNotEmpty("If-Match", a.K());
+					AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 				}
 				if(leaseAction >= 1 && leaseAction <= 3){
-					((TransferBase)(this)).AddRequestHeader("x-ms-lease-id", cmi.K());
+					((TransferBase)(this)).AddRequestHeader("x-ms-lease-id", cmi.GetText());
 				}
 				if(leaseAction == 0 || leaseAction == 2){
 					AddRequestHeaderIfNotEmpty("x-ms-proposed-lease-id", proposedLeaseId);
 				}
 				if(leaseAction == 0){AddRequestHeaderInt("x-ms-lease-duration", duration);}
 				if(leaseAction == 4 && duration != -1){AddRequestHeaderInt("x-ms-lease-break-period", duration);}
-				await ((TransferBase)(this)).SendCommandAsync(request.K(), 5, "");
+				await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 5, "");
 				// Acquire (0) and renew (1) take the lease ID from the response; change (2) keeps
 				// the proposed ID, release (3) clears it and break (4) leaves it as is.
 				if(leaseAction <= 1){
-					cmi.S(GetHeaderValue("x-ms-lease-id"));
+					cmi.Set(GetHeaderValue("x-ms-lease-id"));
 				}else if(leaseAction == 2){
-					cmi.S(proposedLeaseId);
+					cmi.Set(proposedLeaseId);
 				}else if(leaseAction == 3){
-					cmi.D();
+					cmi.Clear();
 				}
 				// Only a break reports the remaining lease time; every other action resets the
 				// stored value to -1.

@@ -22,32 +22,32 @@ namespace CloudStorage {
           while (state >= 0 || containerIndex <= containerCount) {
             if (state < 0) {
               Owner.H("/EnumerationResults/Containers", containerIndex);
-              this.buffer.S(Owner.W());
+              this.buffer.Set(Owner.W());
               container = new ResponseDetails();
               // Each property probe is awaited in turn; the numeric argument to Suspend is the
               // state to resume in, and resuming falls through every later "state < n" block.
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/Etag"), 0)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/Etag"), 0)) return;
             }
             if (state < 1) {
               hasContainerName = TakeResult();
               if (hasContainerName) {
                 container.SetBody(Owner.I());
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/HasImmutabilityPolicy"), 1)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/HasImmutabilityPolicy"), 1)) return;
             }
             if (state < 2) {
               hasImmutabilityPolicy = TakeResult();
               if (hasImmutabilityPolicy) {
                 container.SetEnabled(Owner.v());
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/HasLegalHold"), 2)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/HasLegalHold"), 2)) return;
             }
             if (state < 3) {
               hasLegalHold = TakeResult();
               if (hasLegalHold) {
                 container.SetVisible(Owner.v());
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/LeaseStatus"), 3)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseStatus"), 3)) return;
             }
             if (state < 4) {
               hasLeaseInfo = TakeResult();
@@ -56,7 +56,7 @@ namespace CloudStorage {
                 // a missing element, leaves the flag unset.
                 container.SetLocked(((CharsetHolder)Owner).C("locked", Owner.I()) == 0);
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/LeaseDuration"), 4)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseDuration"), 4)) return;
             }
             if (state < 5) {
               this.hasInfiniteLease = TakeResult();
@@ -65,14 +65,14 @@ namespace CloudStorage {
                 // 0 means the strings match.
                 container.SetDirty(((CharsetHolder)Owner).C("infinite", Owner.I()) == 0);
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/LeaseState"), 5)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseState"), 5)) return;
             }
             if (state < 6) {
               this.hasDeleted = TakeResult();
               if (this.hasDeleted) {
                 container.SetPriority(Owner.pr(Owner.I()));
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/Last-Modified"), 6)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/Last-Modified"), 6)) return;
             }
             if (state < 7) {
               this.hasAccessTier = TakeResult();
@@ -81,14 +81,14 @@ namespace CloudStorage {
                 // Mar 2019 10:15:00 GMT".
                 container.SetDetail(Owner.Y(Owner.I(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", Owner.cml));
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Name"), 7)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Name"), 7)) return;
             }
             if (state < 8) {
               hasBlobType = TakeResult();
               if (hasBlobType) {
                 container.SetSummary(Owner.I());
               }
-              if (Suspend(Owner.n(this.buffer.K(), "/Properties/PublicAccess"), 8)) return;
+              if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/PublicAccess"), 8)) return;
             }
             if (state < 9) {
               hasCopyInfo = TakeResult();
@@ -103,7 +103,7 @@ namespace CloudStorage {
               this.hasMetadata = hasContentInfo;
               // The metadata probe only runs when cmj is set; when it is not, hasMetadata stays
               // false and the metadata block is skipped.
-              if (this.hasMetadata && Suspend(Owner.n(this.buffer.K(), "/Metadata"), 9)) return;
+              if (this.hasMetadata && Suspend(Owner.n(this.buffer.GetText(), "/Metadata"), 9)) return;
             }
             // Only reached with hasMetadata true after resuming from state 9 or after the probe
             // completed synchronously, so TakeResult always has a pending awaiter here.
@@ -112,10 +112,10 @@ namespace CloudStorage {
               this.hasMetadata = hasFlags;
             }
             if (this.hasMetadata && (Owner.C() > 0)) {
-              this.buffer.S(Owner.W());
+              this.buffer.Set(Owner.W());
               listingLimit = Owner.C();
               for (listingIndex = 1; listingIndex <= listingLimit; listingIndex++) {
-                Owner.H(this.buffer.K(), listingIndex);
+                Owner.H(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
                 if (((CharsetHolder)Owner).C("x-ms-invalid-name", Owner.q()) != 0) {
                   Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.I());
@@ -189,25 +189,25 @@ namespace CloudStorage {
         try {
           if (state < 0) {
             requestContext = new TextBuffer2();
-            owner.U(owner.clw.K(), blockId, requestContext);
+            owner.U(owner.clw.GetText(), blockId, requestContext);
             owner.AddHeader("comp", "block");
-            blockList.D();
+            blockList.Clear();
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
               blockList.Z(blockData, ((CharsetHolder)owner).W(blockData));
             } else {
-              blockList.S(blockData);
+              blockList.Set(blockData);
             }
-            owner.AddHeader("blockid", blockList.K());
+            owner.AddHeader("blockid", blockList.GetText());
             // The lease header is added only when a lease id is held.
-            owner.AddRequestHeaderIfNotEmpty("x-ms-lease-id", owner.cmi.K());
+            owner.AddRequestHeaderIfNotEmpty("x-ms-lease-id", owner.cmi.GetText());
             // With a source buffer the block body is sent as a chunk; without one a bodiless
             // request is issued instead.
             if (source != null) {
-              if (Suspend(owner.SendChunkAsync(requestContext.K(), 5, source.b(), source.r(), false), 0)) return;
+              if (Suspend(owner.SendChunkAsync(requestContext.GetText(), 5, source.b(), source.r(), false), 0)) return;
             } else {
-              if (Suspend(owner.D(requestContext.K(), false), 1)) return;
+              if (Suspend(owner.D(requestContext.GetText(), false), 1)) return;
             }
           }
           // Resuming in state 2 means the commit step was already started and only its result
@@ -284,7 +284,7 @@ namespace CloudStorage {
             // either a non-zero length or an upload stream.
             if (forceWrite && ((length > 0) || owner.UploadStream != null) && owner.IsEncryptionConfigured()) {
               owner.GenerateTempPath(requestContext);
-              if (Suspend(owner.ProcessFileAsync(requestContext.K(), true, owner.cls, owner.UploadStream), 0)) return;
+              if (Suspend(owner.ProcessFileAsync(requestContext.GetText(), true, owner.cls, owner.UploadStream), 0)) return;
               state = 0;
             }
           }
@@ -293,10 +293,10 @@ namespace CloudStorage {
             // From here the temp file exists and must be deleted in the finally block, and the
             // length is taken from the encrypted copy since it can differ from the source.
             lockAcquired = true;
-            length = owner.GetFileSize(requestContext.K());
+            length = owner.GetFileSize(requestContext.GetText());
           }
           if (state < 1) {
-            if (Suspend(owner.CanSkipUploadAsync(requestContext.K()), 1)) return;
+            if (Suspend(owner.CanSkipUploadAsync(requestContext.GetText()), 1)) return;
           }
           if (state < 2) {
             checkResult = TakeBoolResult();
@@ -327,7 +327,7 @@ namespace CloudStorage {
           } finally {
             if (!suspended) {
               owner.EndProgress();
-              if (lockAcquired) owner.DeleteFileQuietly(requestContext.K());
+              if (lockAcquired) owner.DeleteFileQuietly(requestContext.GetText());
             }
           }
         } catch (Exception ex) {
@@ -419,7 +419,7 @@ namespace CloudStorage {
                 }
                 if (((offset > 0) || owner.UploadStream != null) && owner.IsEncryptionConfigured()) {
                   owner.GenerateTempPath(requestContext);
-                  if (Suspend(owner.ProcessFileAsync(requestContext.K(), true, owner.cls, owner.UploadStream), 0)) {
+                  if (Suspend(owner.ProcessFileAsync(requestContext.GetText(), true, owner.cls, owner.UploadStream), 0)) {
                     suspended = true;
                     return;
                   }
@@ -432,11 +432,11 @@ namespace CloudStorage {
               lockAcquired = true;
               // offset becomes the size of the encrypted temp file, which is what is actually
               // transferred.
-              offset = owner.GetFileSize(requestContext.K());
+              offset = owner.GetFileSize(requestContext.GetText());
             }
             if (transferring && state < 1) {
-              owner.F.S(targetPath);
-              if (Suspend(owner.TransferFileAsync(offset, owner.cls, requestContext.K()), 1)) {
+              owner.F.Set(targetPath);
+              if (Suspend(owner.TransferFileAsync(offset, owner.cls, requestContext.GetText()), 1)) {
                 suspended = true;
                 return;
               }
@@ -458,8 +458,8 @@ namespace CloudStorage {
             if (!suspended) {
               owner.cmr = savedRetrying;
               owner.LogRequestResponse = false;
-              owner.F.D();
-              if (lockAcquired) owner.DeleteFileQuietly(requestContext.K());
+              owner.F.Clear();
+              if (lockAcquired) owner.DeleteFileQuietly(requestContext.GetText());
               owner.ResetRequestState();
             }
           }
@@ -524,7 +524,7 @@ namespace CloudStorage {
             if (state < 0) {
               requestContext = new TextBuffer2();
               owner.WriteBoundary(requestContext);
-              if (Suspend(owner.q(owner.F.K(), requestContext.K(), owner.ExtraBuffer, this.source), 0)) {
+              if (Suspend(owner.q(owner.F.GetText(), requestContext.GetText(), owner.ExtraBuffer, this.source), 0)) {
                 suspended = true;
                 return;
               }
@@ -592,7 +592,7 @@ namespace CloudStorage {
             // A negative length means the whole buffer, e.g. -1 with a 4096-byte buffer sends 4096
             // bytes.
             if (bufferLength < 0) bufferLength = buffer.Length;
-            if (owner.cnb.x() && owner.cnb.I() && owner.cmx.W() == 0 && owner.clo.W() == 0) {
+            if (owner.cnb.x() && owner.cnb.I() && owner.cmx.Length() == 0 && owner.clo.Length() == 0) {
               if (Suspend(owner.cnb.v(false), 0)) return;
               state = 0;
             }
@@ -612,9 +612,9 @@ namespace CloudStorage {
               if (bufferLength > 0) {
                 owner.cna.n((long)bufferLength);
               }
-              owner.fC(partNumber, requestContext.K());
+              owner.fC(partNumber, requestContext.GetText());
               owner.fd();
-              owner.pZ(requestContext.K());
+              owner.pZ(requestContext.GetText());
               owner.x(buffer, 0, bufferLength);
               if (Suspend(owner.SendWithRetryAsync(partNumber, isFinal), 1)) {
                 suspended = true;

@@ -189,7 +189,7 @@ namespace CloudStorage {
           continue;
         }
         RequestContext blob = new RequestContext();
-        blob.SetEndpoint(blobPath.K());
+        blob.SetEndpoint(blobPath.GetText());
         if (await n(item, "/Name")) blob.SetTag(I());
         if (await n(item, "/Snapshot")) blob.SetPrefix(I());
         bool deleted = await n(item, "/Deleted") && v();
@@ -221,7 +221,7 @@ namespace CloudStorage {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
             H(item + "/Metadata", entry);
-            if (((CharsetHolder)this).C("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.K(), blob.GetTag(), blob.GetPrefix(), base.q(), I());
+            if (((CharsetHolder)this).C("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), I());
           }
         }
       }
@@ -263,10 +263,10 @@ namespace CloudStorage {
     }
 
     // The calls and settings of the public Azureblob component that BlobContainerClient.2-.5 do not hold.
-    internal string GetContainerMarker() { return resourceName.K(); }
-    internal void SetContainerMarker(string value) { resourceName.S(value); }
-    internal string GetLeaseId() { return leaseId.K(); }
-    internal void SetLeaseId(string value) { leaseId.S(value); }
+    internal string GetContainerMarker() { return resourceName.GetText(); }
+    internal void SetContainerMarker(string value) { resourceName.Set(value); }
+    internal string GetLeaseId() { return leaseId.GetText(); }
+    internal void SetLeaseId(string value) { leaseId.Set(value); }
     /// <summary>One page of the account's containers (ContainerMarker continues a listing).</summary>
     internal Task ListContainersPageAsync() { return ListContainersAsync(); }
 
@@ -277,7 +277,7 @@ namespace CloudStorage {
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
       WriteMetadataHeaders(requestHeaders);
-      await ((TransferBase)this).SendCommandAsync(uri.K(), 5, "");
+      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
     }
 
     /// <summary>Deletes a container (DELETE ?restype=container).</summary>
@@ -286,8 +286,8 @@ namespace CloudStorage {
       TextBuffer2 uri = new TextBuffer2();
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
-      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
-      await ((TransferBase)this).SendCommandAsync(uri.K(), 6, "");
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
+      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
     }
 
     /// <summary>Uploads a block blob in one request: the local file when one is set, else the blob data.</summary>
@@ -295,13 +295,13 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.K(), blobName, uri);
+      BuildBlobUri(blobPath.GetText(), blobName, uri);
       ((TransferBase)this).AddRequestHeader("x-ms-blob-type", "BlockBlob");
-      AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.K());
-      AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.K());
-      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.GetText());
+      AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.GetText());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
       WriteMetadataHeaders(requestHeaders);
-      await D(uri.K(), true);
+      await D(uri.GetText(), true);
     }
 
     /// <summary>Downloads a blob to the local file when one is set, else into the blob data; its properties are read
@@ -310,19 +310,19 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.K(), blobName, uri);
-      AddHeaderIfValue("snapshot", snapshotId.K());
-      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
+      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      AddHeaderIfValue("snapshot", snapshotId.GetText());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
       contentBytes.l();
       BeginTransfer(true);
       try {
-        await ((TransferBase)this).SendRequestAsync2(uri.K(), 1, "", false);
+        await ((TransferBase)this).SendRequestAsync2(uri.GetText(), 1, "", false);
         await StartUploadAsync(contentBytes, true);
       } finally {
         FinishTransfer();
       }
       RequestContext properties = new RequestContext();
-      ReadBlobProperties(blobName, snapshotId.K(), properties);
+      ReadBlobProperties(blobName, snapshotId.GetText(), properties);
       blobs.Clear();
       blobs.Add(properties);
     }
@@ -332,10 +332,10 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.K(), blobName, uri);
-      AddHeaderIfValue("snapshot", snapshotId.K());
-      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.K());
-      await ((TransferBase)this).SendCommandAsync(uri.K(), 6, "");
+      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      AddHeaderIfValue("snapshot", snapshotId.GetText());
+      AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
+      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
     }
 
     private sealed partial class ContainerListMachine {
@@ -370,7 +370,7 @@ namespace CloudStorage {
           }
           try {
             if (state < 0) {
-              Owner.iev.p(Request.K());
+              Owner.iev.p(Request.GetText());
               if (Suspend(Owner.iev.b(), 0)) return;
             }
             if (state < 1) {
@@ -382,41 +382,41 @@ namespace CloudStorage {
             if (state < 2) {
               hasCode = TakeBoolResult();
               if (hasCode) {
-                innerContext.v(": ");
-                innerContext.v(Owner.I());
+                innerContext.Append(": ");
+                innerContext.Append(Owner.I());
               }
               if (Suspend(Owner.T("/Error/Reason"), 2)) return;
             }
             if (state < 3) {
               hasReason = TakeBoolResult();
               if (hasReason) {
-                innerContext.v(" (Reason: ");
-                innerContext.v(Owner.I());
-                innerContext.r(')');
+                innerContext.Append(" (Reason: ");
+                innerContext.Append(Owner.I());
+                innerContext.Append(')');
               }
               if (Suspend(Owner.T("/Error/HeaderName"), 3)) return;
             }
             if (state < 4) {
               hasHeader = TakeBoolResult();
               if (hasHeader) {
-                innerContext.v(" (HeaderName: ");
-                innerContext.v(Owner.I());
-                innerContext.r(')');
+                innerContext.Append(" (HeaderName: ");
+                innerContext.Append(Owner.I());
+                innerContext.Append(')');
               }
               if (Suspend(Owner.T("/Error/QueryParameterName"), 4)) return;
             }
             hasQueryName = TakeBoolResult();
             if (hasQueryName) {
-              innerContext.v(" (QueryParameterName: ");
-              innerContext.v(Owner.I());
-              innerContext.r(')');
+              innerContext.Append(" (QueryParameterName: ");
+              innerContext.Append(Owner.I());
+              innerContext.Append(')');
             }
           } catch (Exception ex) {
             // An answer that cannot be read as an error document is reported as its raw text.
             capturedException = ex;
-            innerContext.n(Request.K());
+            innerContext.Append(Request.GetText());
           }
-          string message = innerContext.K();
+          string message = innerContext.GetText();
           innerContext = null;
           throw new ApiException(message.Contains("AuthenticationFailed") ? 603 : 600, message);
         } catch (Exception ex) {
@@ -467,7 +467,7 @@ namespace CloudStorage {
     /// <summary>Sets the buffer to the base64 form of the first length characters of text (UTF-8).</summary>
     public static void Z(this TextBuffer2 buffer, string text, int length) {
       string id = (text ?? "").Substring(0, Math.Min(Math.Max(0, length), (text ?? "").Length));
-      buffer.S(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(id)));
+      buffer.Set(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(id)));
     }
   }
 }

@@ -90,67 +90,67 @@ namespace CloudStorage {
       simpleUploadLimit = 268435456L;
       useSharedAccess = false;
       this.useHttps = true;
-      accountKey.D();
+      accountKey.Clear();
       requestHeaders.Clear();
-      accountHost.D();
-      apiVersion.S("2019-12-12");
+      accountHost.Clear();
+      apiVersion.Set("2019-12-12");
       this.blobs.Clear();
       contentBytes.l();
-      contentType.D();
-      contentEncoding.D();
+      contentType.Clear();
+      contentEncoding.Clear();
       blockList.Clear();
       // The comma is the separator ApplyBlockList splits on unless it is changed.
-      blockListSeparator.S(",");
-      blobPath.D();
+      blockListSeparator.Set(",");
+      blobPath.Clear();
       this.tags.Clear();
-      sourceName.D();
-      copyId.D();
-      copyProgress.D();
-      resourceName.D();
-      copyStatus.D();
-      copyStatusDescription.D();
-      dateFormat.D();
-      endpointSuffix.S(".core.windows.net");
-      ifMatch.D();
-      snapshotId.D();
+      sourceName.Clear();
+      copyId.Clear();
+      copyProgress.Clear();
+      resourceName.Clear();
+      copyStatus.Clear();
+      copyStatusDescription.Clear();
+      dateFormat.Clear();
+      endpointSuffix.Set(".core.windows.net");
+      ifMatch.Clear();
+      snapshotId.Clear();
       signedIdentifiers.Clear();
-      leaseId.D();
-      sourceUrl.D();
-      continuationToken.D();
+      leaseId.Clear();
+      sourceUrl.Clear();
+      continuationToken.Clear();
       pageRanges.Clear();
       rangeHeaders.Clear();
-      etagCondition.D();
-      destinationPath.D();
-      copySource.D();
-      delimiter.D();
+      etagCondition.Clear();
+      destinationPath.Clear();
+      copySource.Clear();
+      delimiter.Clear();
       credentials.g("", "", "");
     }
     public string GetAccountName() {
-      return accountKey.K();
+      return accountKey.GetText();
     }
     public void SetAccountName(string value) {
-      accountKey.S(value);
+      accountKey.Set(value);
     }
     public ObjectList2 GetRequestHeaders() {
       return requestHeaders;
     }
     public string GetAccountHost() {
-      return accountHost.K();
+      return accountHost.GetText();
     }
     public void SetAccountHost(string value) {
-      accountHost.S(value);
+      accountHost.Set(value);
     }
     public string GetContainerName() {
-      return apiVersion.K();
+      return apiVersion.GetText();
     }
     public void SetContainerName(string value) {
-      apiVersion.S(value);
+      apiVersion.Set(value);
     }
     public string GetCopySource() {
-      return copySource.K();
+      return copySource.GetText();
     }
     public void SetCopySource(string value) {
-      copySource.S(value);
+      copySource.Set(value);
     }
     public ObjectList2 GetMetadata() {
       return this.blobs;
@@ -162,25 +162,25 @@ namespace CloudStorage {
       contentBytes.I(value);
     }
     public string GetContentType() {
-      return contentType.K();
+      return contentType.GetText();
     }
     public void SetContentType(string value) {
-      contentType.S(value);
+      contentType.Set(value);
     }
     public string GetContentEncoding() {
-      return contentEncoding.K();
+      return contentEncoding.GetText();
     }
     public void SetContentEncoding(string value) {
-      contentEncoding.S(value);
+      contentEncoding.Set(value);
     }
     public ObjectList2 GetBlockList() {
       return blockList;
     }
     public string GetBlobPath() {
-      return blobPath.K();
+      return blobPath.GetText();
     }
     public void SetBlobPath(string value) {
-      blobPath.S(value);
+      blobPath.Set(value);
       blobPath.r("/", "");
       blobPath.Y();
     }
@@ -188,28 +188,28 @@ namespace CloudStorage {
       return this.tags;
     }
     public string GetSourceName() {
-      return sourceName.K();
+      return sourceName.GetText();
     }
     public void SetSourceName(string value) {
-      sourceName.S(value);
+      sourceName.Set(value);
     }
     public string GetEndpointSuffix() {
-      return endpointSuffix.K();
+      return endpointSuffix.GetText();
     }
     public void SetEndpointSuffix(string value) {
-      endpointSuffix.S(value);
+      endpointSuffix.Set(value);
       endpointSuffix.x();
-      if (endpointSuffix.W() == 0) {
-        endpointSuffix.S(".core.windows.net");
-      } else if (endpointSuffix.ee("/")) {
-        endpointSuffix.n(0, endpointSuffix.W() - 1);
+      if (endpointSuffix.Length() == 0) {
+        endpointSuffix.Set(".core.windows.net");
+      } else if (endpointSuffix.EndsWith("/")) {
+        endpointSuffix.n(0, endpointSuffix.Length() - 1);
       }
     }
     public string GetSnapshotId() {
-      return snapshotId.K();
+      return snapshotId.GetText();
     }
     public void SetSnapshotId(string value) {
-      snapshotId.S(value);
+      snapshotId.Set(value);
     }
     private int GetMaxResults() {
       return maxResults;
@@ -223,31 +223,31 @@ namespace CloudStorage {
       return signedIdentifiers;
     }
     public string GetDelimiter() {
-      return delimiter.K();
+      return delimiter.GetText();
     }
     public void SetDelimiter(string value) {
-      delimiter.S(value);
+      delimiter.Set(value);
     }
     public ObjectList2 GetResponseHeaders() {
       return pageRanges;
     }
     public string GetDestinationPath() {
-      return sourceUrl.K();
+      return sourceUrl.GetText();
     }
     public void SetDestinationPath(string value) {
-      sourceUrl.S(value);
+      sourceUrl.Set(value);
     }
     public ObjectList2 GetRangeHeaders() {
       return rangeHeaders;
     }
     public string GetSasToken() {
-      return RangeHeader.K();
+      return RangeHeader.GetText();
     }
     public void SetSasToken(string value) {
-      RangeHeader.S(value);
+      RangeHeader.Set(value);
     }
     public string GetEtagCondition() {
-      return etagCondition.K();
+      return etagCondition.GetText();
     }
     public long GetSimpleUploadLimit() {
       return simpleUploadLimit;
@@ -259,10 +259,10 @@ namespace CloudStorage {
       simpleUploadLimit = value;
     }
     public string GetDestinationName() {
-      return destinationPath.K();
+      return destinationPath.GetText();
     }
     public void SetDestinationName(string value) {
-      destinationPath.S(value);
+      destinationPath.Set(value);
     }
     public bool GetUseSharedAccess() {
       return useSharedAccess;
@@ -294,32 +294,32 @@ namespace CloudStorage {
       TextBuffer2 name = new TextBuffer2();
       for (int index = 0; index < metadata.Count; index++) {
         item = (HeaderEntry)metadata[index];
-        name.S(item.v());
+        name.Set(item.v());
         if (!name.eQ("x-ms-meta-")) {
-          name.S("x-ms-meta-");
-          name.v(item.v());
+          name.Set("x-ms-meta-");
+          name.Append(item.v());
         }
-        ((TransferBase)this).AddRequestHeader(name.K(), item.D());
+        ((TransferBase)this).AddRequestHeader(name.GetText(), item.D());
       }
     }
     private void BuildBlobUri(string container, string blob, TextBuffer2 uri) {
-      if (accountHost.W() == 0) throw new ApiException(603, "Account must be set.");
+      if (accountHost.Length() == 0) throw new ApiException(603, "Account must be set.");
       // The host is built from scheme, account host, ".blob" and the endpoint suffix in that
       // order, so the suffix has to carry its own leading dot, as the default ".core.windows.net"
       // does.
-      if (BlobServiceUrl().Length > 0) uri.S(BlobServiceUrl()); else {
-      uri.S(this.useHttps ? "https://" : "http://");
-      uri.v(accountHost.K());
-      uri.v(".blob");
-      uri.v(endpointSuffix.K());
+      if (BlobServiceUrl().Length > 0) uri.Set(BlobServiceUrl()); else {
+      uri.Set(this.useHttps ? "https://" : "http://");
+      uri.Append(accountHost.GetText());
+      uri.Append(".blob");
+      uri.Append(endpointSuffix.GetText());
       }
-      uri.r('/');
+      uri.Append('/');
       // The blob name is only looked at inside the container branch, so a blob given without a
       // container is left out of the address.
       if (base.W(container) > 0) {
-        uri.v(container);
+        uri.Append(container);
         if (base.W(blob) > 0) {
-          uri.r('/');
+          uri.Append('/');
           SharedKeySigner.C(blob, uri);
         }
       }
@@ -329,7 +329,7 @@ namespace CloudStorage {
       // An empty value returns before anything is cleared, so the current block list is kept.
       if (base.W(value) == 0) return;
       StringList2 items = new StringList2();
-      SplitValues(value, blockListSeparator.K(), items, false, false, true);
+      SplitValues(value, blockListSeparator.GetText(), items, false, false, true);
       if (items.U() == 0) throw new ApiException(202, "Malformed block list string.");
       // The list is cleared only once the split has produced items, but a bad item later in the
       // loop throws after earlier items were already added.
@@ -357,9 +357,9 @@ namespace CloudStorage {
     private string ResolveRelativeUri(string value, string format, TextBuffer2 targetFormat) {
       // The value is returned unchanged when no target format is set, which is the state
       // ResetDefaults leaves dateFormat in.
-      if (targetFormat.W() == 0 || value.Length == 0) return value; else {
+      if (targetFormat.Length() == 0 || value.Length == 0) return value; else {
         PollEngine converter = new PollEngine(value, format);
-        return converter.n(targetFormat.K());
+        return converter.n(targetFormat.GetText());
       }
     }
     private int ParseBlobType(string value) {
@@ -373,13 +373,13 @@ namespace CloudStorage {
     private void WriteBlobType(int blobType, TextBuffer2 output) {
       switch (blobType) {
       case 2:
-        output.S("AppendBlob");
+        output.Set("AppendBlob");
         break;
       case 1:
-        output.S("PageBlob");
+        output.Set("PageBlob");
         break;
       default:
-        output.S("BlockBlob");
+        output.Set("BlockBlob");
         break;
       }
     }
@@ -387,33 +387,33 @@ namespace CloudStorage {
       switch (listType) {
       case 2:
         // The query form differs from the list form; Latest is written as "all" in a query.
-        output.S(forQuery ? "all" : "Latest");
+        output.Set(forQuery ? "all" : "Latest");
         break;
       case 1:
-        output.S(forQuery ? "uncommitted" : "Uncommitted");
+        output.Set(forQuery ? "uncommitted" : "Uncommitted");
         break;
       default:
-        output.S(forQuery ? "committed" : "Committed");
+        output.Set(forQuery ? "committed" : "Committed");
         break;
       }
     }
     private void WriteLeaseAction(int action, TextBuffer2 output) {
       switch (action) {
       case 4:
-        output.S("break");
+        output.Set("break");
         break;
       case 3:
-        output.S("release");
+        output.Set("release");
         break;
       case 2:
-        output.S("change");
+        output.Set("change");
         break;
       case 1:
-        output.S("renew");
+        output.Set("renew");
         break;
       // Negative values and values above 4 also fall to acquire.
       default:
-        output.S("acquire");
+        output.Set("acquire");
         break;
       }
     }
@@ -428,17 +428,17 @@ namespace CloudStorage {
     private void WriteIncrementOperation(int operation, TextBuffer2 output) {
       switch (operation) {
       case 3:
-        output.S("max");
+        output.Set("max");
         break;
       case 2:
-        output.S("update");
+        output.Set("update");
         break;
       case 1:
-        output.S("increment");
+        output.Set("increment");
         break;
       // 0 and any value outside 1 to 3 take this branch instead of a named operation.
       default:
-        output.D();
+        output.Clear();
         break;
       }
     }
@@ -451,7 +451,7 @@ namespace CloudStorage {
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
-      properties.SetEndpoint(blobPath.K());
+      properties.SetEndpoint(blobPath.GetText());
       properties.SetVersion(GetHeaderValue("Content-Disposition"));
       properties.SetSource(GetHeaderValue("Content-Encoding"));
       properties.SetLocale(GetHeaderValue("Content-Language"));
@@ -490,22 +490,22 @@ namespace CloudStorage {
     private void ReadCopyProperties() {
       // All four copy fields are overwritten on every call, whether or not the response carries
       // the headers.
-      copyId.S(GetHeaderValue("x-ms-copy-id"));
-      copyProgress.S(GetHeaderValue("x-ms-copy-progress"));
-      copyStatus.S(GetHeaderValue("x-ms-copy-status"));
-      copyStatusDescription.S(GetHeaderValue("x-ms-copy-status-description"));
+      copyId.Set(GetHeaderValue("x-ms-copy-id"));
+      copyProgress.Set(GetHeaderValue("x-ms-copy-progress"));
+      copyStatus.Set(GetHeaderValue("x-ms-copy-status"));
+      copyStatusDescription.Set(GetHeaderValue("x-ms-copy-status-description"));
     }
     private void ReadMetadataHeaders(ObjectList2 metadata) {
       TextBuffer2 name = new TextBuffer2();
       ObjectList2 headers = tw();
       for (int index = 0; index < headers.Count; index++) {
         MetadataEntry header = (MetadataEntry)headers[index];
-        name.S(header.J());
+        name.Set(header.J());
         if (name.eQ("x-ms-meta-")) {
           // 10 is the length of "x-ms-meta-", the prefix tested on the line above.
           name.C(10);
           HeaderEntry item = new HeaderEntry();
-          item.K(name.K());
+          item.K(name.GetText());
           item.r(header.p());
           metadata.Add(item);
         }

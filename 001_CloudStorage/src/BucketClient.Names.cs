@@ -13,11 +13,11 @@ namespace CloudStorage {
 		private Task pV() { return UpdateBucketAsync(); }
 		private Task r(string bucketId, string fileName) { return GetFileInfoAsync(bucketId, fileName); }
 		private new Task p(string bucketName, string fileName) { return CopyFileAsync(bucketName, fileName); }
-		private new void e(string value) { delimiter.S(value); }
-		private new void g(string value) { prefix.S(value); }
-		private new void U(string value) { nameCursor.S(value); }
-		private new string o() { return nameCursor.K(); }
-		private string ph() { return nameCursor.K(); }
+		private new void e(string value) { delimiter.Set(value); }
+		private new void g(string value) { prefix.Set(value); }
+		private new void U(string value) { nameCursor.Set(value); }
+		private new string o() { return nameCursor.GetText(); }
+		private string ph() { return nameCursor.GetText(); }
 		private new ObjectList2 K() { return GetFiles(); }
 		private Task pA(string bucketId) { return GetPartUploadUrlAsync(bucketId); }
 		private Task pI(string bucketId) { return SendRequestAsync(bucketId); }

@@ -14,9 +14,9 @@ namespace CloudStorage {
         }
         
         public string FormatTimestamp(long value) {
-            timestampBuffer.D();
+            timestampBuffer.Clear();
             // Zero means no timestamp and yields an empty string rather than a formatted epoch.
-            if (value == 0) return timestampBuffer.K();
+            if (value == 0) return timestampBuffer.GetText();
 
             try {
                 dateFormatter.S(value);
@@ -27,17 +27,17 @@ namespace CloudStorage {
                 // some text.
                 timestampBuffer.I(value);
             }
-            return timestampBuffer.K();
+            return timestampBuffer.GetText();
         }
 
         private string NormalizePath(string path) {
             //first let's remove any leading and trailing "/",  inter '/' are ok since they can encode 'folders'
-            this.pathBuffer.S(path);
+            this.pathBuffer.Set(path);
             // Only one leading and one trailing slash are removed; for example "/a/b/" becomes
             // "a/b", while "//a" keeps one slash.
             if (this.pathBuffer.eQ("/")) this.pathBuffer.C(1);
-            if (this.pathBuffer.ee("/")) this.pathBuffer.n(0, this.pathBuffer.W() - 1);
-            return this.pathBuffer.K();
+            if (this.pathBuffer.EndsWith("/")) this.pathBuffer.n(0, this.pathBuffer.Length() - 1);
+            return this.pathBuffer.GetText();
         }
         
         private void CacheBucketId(string path, string id) {
@@ -71,7 +71,7 @@ namespace CloudStorage {
             path = this.NormalizePath(path);
             int index = this.bucketPaths.v(path);
             if (index > -1) {
-                result.S(this.bucketIds.U(index));
+                result.Set(this.bucketIds.U(index));
                 return true;
             }
             return false;
@@ -84,11 +84,11 @@ namespace CloudStorage {
             BucketEntry entry;
             
             normalized = new TextBuffer2();
-            normalized.S(NormalizePath(bucketPath));
-            if (!TryGetCachedId(normalized.K(), resultBuffer)) {
+            normalized.Set(NormalizePath(bucketPath));
+            if (!TryGetCachedId(normalized.GetText(), resultBuffer)) {
                 bucketName = new TextBuffer2();
                 TextBuffer2 itemName = new TextBuffer2();
-                TransferBase.SplitPath(normalized.K(), bucketName, itemName, true);
+                TransferBase.SplitPath(normalized.GetText(), bucketName, itemName, true);
                 
                 await pV();
 
@@ -99,20 +99,20 @@ namespace CloudStorage {
                     entry = (BucketEntry) l()[i];
                     CacheBucketId(entry.b(), entry.p());
                     if (bucketName.Z(entry.b())) {
-                        resultBuffer.S(entry.p());
+                        resultBuffer.Set(entry.p());
                         found = true;
                         break;
                     }
                 }
                 if (!found) {
-                    resultBuffer.D();
+                    resultBuffer.Clear();
                     TextBuffer2 message;
                     message = new TextBuffer2();
-                    message.S("Bucket not found: ");
-                    message.v(bucketName.K());
+                    message.Set("Bucket not found: ");
+                    message.Append(bucketName.GetText());
                     // The 604 code marks a bucket name that the account listing does not contain;
                     // the result buffer is cleared first so callers never see a stale id.
-                    throw new ApiException(604, message.K());
+                    throw new ApiException(604, message.GetText());
                 }
                 bucketName = null;
                 itemName = null;
@@ -132,9 +132,9 @@ namespace CloudStorage {
             
             // The bucket buffer is overwritten with the resolved id, so later calls receive the id
             // instead of the name.
-            await ResolveBucketIdAsync(bucket.K(), bucket);
+            await ResolveBucketIdAsync(bucket.GetText(), bucket);
             
-            await r(bucket.K(), item.K());
+            await r(bucket.GetText(), item.GetText());
         }
 
         public async Task RemoveFolderAsync(string path) {
@@ -147,7 +147,7 @@ namespace CloudStorage {
             path = this.NormalizePath(path);
             TransferBase.SplitPath(path, bucket, item, true);
 
-            await p(bucket.K(), item.K());
+            await p(bucket.GetText(), item.GetText());
 
         }
 
@@ -161,7 +161,7 @@ namespace CloudStorage {
 
             // With no bucket in the path, the account's bucket list is fetched and nothing else is
             // done.
-            if (bucket.W() == 0) {
+            if (bucket.Length() == 0) {
                 await pV();
                 return;
             }
@@ -170,24 +170,24 @@ namespace CloudStorage {
             // even if resolution throws.
             this.IsTransactionOpen = true;
             try {
-                await ResolveBucketIdAsync(bucket.K(), bucket);
+                await ResolveBucketIdAsync(bucket.GetText(), bucket);
             }
             finally {
                 this.IsTransactionOpen = false;
             }
 
             if (!preserveFolder) e("/");
-            if (item.W() > 0) {
+            if (item.Length() > 0) {
                 // A trailing slash makes the item name act as a folder prefix.
-                if (!item.ee("/")) item.v("/");
-                g(item.K());
+                if (!item.EndsWith("/")) item.Append("/");
+                g(item.GetText());
             }
 
             try {
                 // Listing repeats while a continuation value is non-empty, so results of any size
                 // are read page by page.
                 do {
-                    await pA(bucket.K());
+                    await pA(bucket.GetText());
                 } while (((CharsetHolder)this).W(o()) > 0);
             }
             finally {
@@ -210,19 +210,19 @@ namespace CloudStorage {
 
             // A path naming only a bucket creates the bucket and caches its returned id for later
             // lookups.
-            if (item.W() == 0) {
-                bucketId = await t(bucket.K(), "");
-                CacheBucketId(bucket.K(), bucketId);
+            if (item.Length() == 0) {
+                bucketId = await t(bucket.GetText(), "");
+                CacheBucketId(bucket.GetText(), bucketId);
                 bucketId = null;
                 return;
             }
             
-            if (!item.ee("/")) item.v("/");
+            if (!item.EndsWith("/")) item.Append("/");
             
             //refresh the top items
-            await ResolveBucketIdAsync(bucket.K(), bucket);
+            await ResolveBucketIdAsync(bucket.GetText(), bucket);
             
-            await H(bucket.K(), item.K());
+            await H(bucket.GetText(), item.GetText());
         }
 
         public async Task DeleteTreeAsync(string path) {
@@ -235,13 +235,13 @@ namespace CloudStorage {
             path = this.NormalizePath(path);
             TransferBase.SplitPath(path, bucket, item, true);
 
-            await ResolveBucketIdAsync(bucket.K(), bucket);
+            await ResolveBucketIdAsync(bucket.GetText(), bucket);
 
             // Deleting a whole bucket first pages through its pending entries and handles each one
             // before the bucket itself is removed.
-            if (item.W() == 0) {
+            if (item.Length() == 0) {
                 do {
-                    await pI(bucket.K());
+                    await pI(bucket.GetText());
                 } while (((CharsetHolder)this).W(ph()) > 0);
 
                 // Entries are walked from last to first.
@@ -255,15 +255,15 @@ namespace CloudStorage {
                     }
                 }
 
-                await pO(bucket.K());
+                await pO(bucket.GetText());
                 // The cache entry is dropped after removal so a recreated bucket of the same name
                 // is looked up afresh.
-                RemoveCachedId(bucket.K());
+                RemoveCachedId(bucket.GetText());
                 return;
             }
 
-            if (!item.ee("/")) item.v("/");
-            await r(bucket.K(), item.K());
+            if (!item.EndsWith("/")) item.Append("/");
+            await r(bucket.GetText(), item.GetText());
         }
         
         public async Task CreateItemAsync(string path, bool overwrite) {
@@ -278,15 +278,15 @@ namespace CloudStorage {
             // is already there.
             exists = !overwrite;
             if (exists) {
-                exists = await F(bucket.K(), item.K());
+                exists = await F(bucket.GetText(), item.GetText());
             }
 
             if (exists) throw new ApiException(608, "Item with the same name already exists.");
             
             //ensure that the bucket is cached
-            await ResolveBucketIdAsync(bucket.K(), bucket);
+            await ResolveBucketIdAsync(bucket.GetText(), bucket);
             
-            await H(bucket.K(), item.K());
+            await H(bucket.GetText(), item.GetText());
         }
     }
 }

@@ -27,11 +27,11 @@ namespace CloudStorage
 			isLast = false;
 			chunkIndex = 0;
 			chunkCount = 0;
-			name.D();
-			hash.D();
-			mime.D();
-			checksum.D();
-			location.D();
+			name.Clear();
+			hash.Clear();
+			mime.Clear();
+			checksum.Clear();
+			location.Clear();
 		}
 
 		public bool IsLast()
@@ -46,42 +46,42 @@ namespace CloudStorage
 
 		public string GetName()
 		{
-			return name.K();
+			return name.GetText();
 		}
 
 		public void SetName(string value)
 		{
-			name.S(value);
+			name.Set(value);
 		}
 
 		public string GetHash()
 		{
-			return hash.K();
+			return hash.GetText();
 		}
 
 		public void SetHash(string value)
 		{
-			hash.S(value);
+			hash.Set(value);
 		}
 
 		public string GetMime()
 		{
-			return mime.K();
+			return mime.GetText();
 		}
 
 		public void SetMime(string value)
 		{
-			mime.S(value);
+			mime.Set(value);
 		}
 
 		public string GetChecksum()
 		{
-			return checksum.K();
+			return checksum.GetText();
 		}
 
 		public void SetChecksum(string value)
 		{
-			checksum.S(value);
+			checksum.Set(value);
 		}
 
 		public int GetChunkIndex()
@@ -96,12 +96,12 @@ namespace CloudStorage
 
 		public string GetLocation()
 		{
-			return location.K();
+			return location.GetText();
 		}
 
 		public void SetLocation(string value)
 		{
-			location.S(value);
+			location.Set(value);
 		}
 
 		public int GetChunkCount()

@@ -24,9 +24,9 @@ namespace CloudStorage
 			index = 0;
 			valid = false;
 			total = 0;
-			title.D();
-			subject.D();
-			summary.D();
+			title.Clear();
+			subject.Clear();
+			summary.Clear();
 		}
 
 		public int GetIndex()
@@ -41,12 +41,12 @@ namespace CloudStorage
 
 		public string GetTitle()
 		{
-			return title.K();
+			return title.GetText();
 		}
 
 		public void SetTitle(string value)
 		{
-			title.S(value);
+			title.Set(value);
 		}
 
 		public bool IsValid()
@@ -61,22 +61,22 @@ namespace CloudStorage
 
 		public string GetSubject()
 		{
-			return subject.K();
+			return subject.GetText();
 		}
 
 		public void SetSubject(string value)
 		{
-			subject.S(value);
+			subject.Set(value);
 		}
 
 		public string GetSummary()
 		{
-			return summary.K();
+			return summary.GetText();
 		}
 
 		public void SetSummary(string value)
 		{
-			summary.S(value);
+			summary.Set(value);
 		}
 
 		public int GetTotal()

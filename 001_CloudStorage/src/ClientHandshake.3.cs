@@ -315,39 +315,39 @@ namespace CloudStorage {
 			if (contentType == 22) {
 				int handshakeType = (plain[5]);
 				switch (handshakeType) {
-					case 1: description.S("Handshake Protocol: Client Hello"); break;
-					case 2: description.S("Handshake Protocol: Server Hello"); break;
-					case 11: description.S("Handshake Protocol: Certificate"); break;
-					case 12: description.S("Handshake Protocol: Server Key Exchange"); break;
-					case 13: description.S("Handshake Protocol: Certificate Request"); break;
-					case 15: description.S("Handshake Protocol: Certificate Verify"); break;
-					case 14: description.S("Handshake Protocol: Server Hello Done"); break;
-					case 16: description.S("Handshake Protocol: Client Key Exchange"); break;
-					case 20: description.S("Handshake Protocol: Finished"); break;
-					case 0: description.S("Handshake Protocol: Hello Request"); break;
-					case 6: description.S("Handshake Protocol: Hello Retry Request"); break;
-					case 4: description.S("Handshake Protocol: New Session Ticket"); break;
-					case 8: description.S("Handshake Protocol: Encrypted Extensions"); break;
+					case 1: description.Set("Handshake Protocol: Client Hello"); break;
+					case 2: description.Set("Handshake Protocol: Server Hello"); break;
+					case 11: description.Set("Handshake Protocol: Certificate"); break;
+					case 12: description.Set("Handshake Protocol: Server Key Exchange"); break;
+					case 13: description.Set("Handshake Protocol: Certificate Request"); break;
+					case 15: description.Set("Handshake Protocol: Certificate Verify"); break;
+					case 14: description.Set("Handshake Protocol: Server Hello Done"); break;
+					case 16: description.Set("Handshake Protocol: Client Key Exchange"); break;
+					case 20: description.Set("Handshake Protocol: Finished"); break;
+					case 0: description.Set("Handshake Protocol: Hello Request"); break;
+					case 6: description.Set("Handshake Protocol: Hello Retry Request"); break;
+					case 4: description.Set("Handshake Protocol: New Session Ticket"); break;
+					case 8: description.Set("Handshake Protocol: Encrypted Extensions"); break;
 					default: description.I("Handshake Protocol: Unknown (%d)", new object[] { handshakeType }); break;
 				}
 			} else if (contentType == 20) {
-				description.S("ChangeCipherSpecProtocol: ChangeCipherSpec");
+				description.Set("ChangeCipherSpecProtocol: ChangeCipherSpec");
 			} else if (contentType == 21) {
-				description.S("Alert");
+				description.Set("Alert");
 			} else if (contentType == 23) {
-				description.S("Application Data Protocol: Application Data");
+				description.Set("Application Data Protocol: Application Data");
 			} else {
 				description.I("Unknown SSL Content Type (%d)", new object[] { contentType });
 			}
 			// The length shown is the raw length when one was passed and is non-empty, otherwise
 			// the plain length.
-			output.I("[TLS] %s %s (%d bytes)\r\n", new object[] { outgoing ? "Outgoing" : "Incoming", description.K(), (raw.Length != 0 ? raw.Length : plain.Length) });
+			output.I("[TLS] %s %s (%d bytes)\r\n", new object[] { outgoing ? "Outgoing" : "Incoming", description.GetText(), (raw.Length != 0 ? raw.Length : plain.Length) });
 			if (encrypted != null) {
 				output.er(raw);
-				output.M("\r\n-----Decrypted (%d bytes)-----\r\n", new object[] { plain.Length });
+				output.AppendFormat("\r\n-----Decrypted (%d bytes)-----\r\n", new object[] { plain.Length });
 			}
 			output.er(plain);
-			ReportSslStatus(output.K());
+			ReportSslStatus(output.GetText());
 		}
 
 		/// <summary>

@@ -40,11 +40,11 @@ namespace CloudStorage
         {
             // Every path must resolve to a non-empty remote directory. An empty one is rejected
             // with code 604 before any request is made.
-            if (directory.W() == 0)
+            if (directory.Length() == 0)
             {
                 throw new ApiException(604, "RemotePath must be specified.");
             }
-            this.SetDirectoryPath(directory.K());
+            this.SetDirectoryPath(directory.GetText());
         }
 
         /// <summary>
@@ -60,11 +60,11 @@ namespace CloudStorage
             TransferBase.SplitPath(path, directory, fileName, true);
             this.SetRemoteDirectory(directory);
             // A file delete needs a file name, so a path ending at a folder is rejected.
-            if (fileName.W() == 0)
+            if (fileName.Length() == 0)
             {
                 throw new ApiException(604, "Invalid file name.");
             }
-            await this.DeleteFileAsync(fileName.K());
+            await this.DeleteFileAsync(fileName.GetText());
         }
 
         /// <param name="path">Either an absolute path or path relative to the current remote folder of the file.</param>
@@ -74,11 +74,11 @@ namespace CloudStorage
             TextBuffer2 fileName = new TextBuffer2();
             TransferBase.SplitPath(path, directory, fileName, true);
             this.SetRemoteDirectory(directory);
-            if (fileName.W() == 0)
+            if (fileName.Length() == 0)
             {
                 throw new ApiException(604, "Invalid file name.");
             }
-            await this.DownloadFileAsync(fileName.K());
+            await this.DownloadFileAsync(fileName.GetText());
         }
 
         public async System.Threading.Tasks.Task CreateDirectoryAsync2(string path)
@@ -88,7 +88,7 @@ namespace CloudStorage
             TransferBase.SplitPath(path, directory, fileName, true);
             // With no folder part, shares are listed. Otherwise the contents of that folder are
             // listed, filtered by the name part.
-            if (directory.W() == 0)
+            if (directory.Length() == 0)
             {
                 // The do/while always fetches at least one page, then keeps going while the
                 // service returns a non-empty continuation marker.
@@ -100,10 +100,10 @@ namespace CloudStorage
             }
             else
             {
-                this.SetDirectoryPath(directory.K());
+                this.SetDirectoryPath(directory.GetText());
                 do
                 {
-                    await this.ListDirectoryAsync(fileName.K());
+                    await this.ListDirectoryAsync(fileName.GetText());
                 }
                 while (((CharsetHolder)this).W(this.GetMarker()) > 0);
             }
@@ -117,13 +117,13 @@ namespace CloudStorage
             this.SetRemoteDirectory(directory);
             // An empty name means the path names only a share, so the share is created. Otherwise
             // a folder with that name is created inside the remote directory.
-            if (fileName.W() == 0)
+            if (fileName.Length() == 0)
             {
                 await this.CreateShareAsync();
             }
             else
             {
-                await base.CreateDirectoryAsync(fileName.K());
+                await base.CreateDirectoryAsync(fileName.GetText());
             }
         }
 
@@ -135,13 +135,13 @@ namespace CloudStorage
             TransferBase.SplitPath(path, directory, fileName, true);
             this.SetRemoteDirectory(directory);
             // Like the create path, an empty name deletes the whole share, not a folder inside it.
-            if (fileName.W() == 0)
+            if (fileName.Length() == 0)
             {
                 await this.DeleteShareAsync();
             }
             else
             {
-                await base.DeleteDirectoryAsync(fileName.K());
+                await base.DeleteDirectoryAsync(fileName.GetText());
             }
         }
 
@@ -151,7 +151,7 @@ namespace CloudStorage
             TextBuffer2 fileName = new TextBuffer2();
             TransferBase.SplitPath(localFile, directory, fileName, true);
             this.SetRemoteDirectory(directory);
-            if (fileName.W() == 0)
+            if (fileName.Length() == 0)
             {
                 // An empty name means the path points at a share itself, so there is no file name
                 // to upload under.
@@ -159,18 +159,18 @@ namespace CloudStorage
             }
             // Existence is checked before sending. With Overwrite set, the old file is deleted
             // first and then replaced. Otherwise error 608 is raised and nothing is sent.
-            if (await this.ExistsAsync(fileName.K()))
+            if (await this.ExistsAsync(fileName.GetText()))
             {
                 if (this.Overwrite)
                 {
-                    await this.DeleteFileAsync(fileName.K());
+                    await this.DeleteFileAsync(fileName.GetText());
                 }
                 else
                 {
                     throw new ApiException(608, "Item with the same name already exists.");
                 }
             }
-            await this.RenameFileAsync(fileName.K());
+            await this.RenameFileAsync(fileName.GetText());
         }
     }
 }

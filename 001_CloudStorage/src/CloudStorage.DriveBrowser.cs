@@ -42,7 +42,7 @@ namespace CloudStorage
 						{
 							this.owner.II();
 							this.item = new ItemSink();
-							awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.K(), this.item).GetAwaiter();
+							awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -184,7 +184,7 @@ namespace CloudStorage
 							this.request = new TextBuffer2();
 							this.options = new SessionInfo();
 							this.owner.ct(this.request);
-							awaiter = this.owner.T(this.request.K(), 1, "").GetAwaiter();
+							awaiter = this.owner.T(this.request.GetText(), 1, "").GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -250,7 +250,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.item = new ItemSink();
-						awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.K(), this.item).GetAwaiter();
+						awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -384,10 +384,10 @@ namespace CloudStorage
 								// verbatim and both eox and s are set. The scope switch and the
 								// $top option are skipped, because that link already carries its
 								// own query.
-								if (this.owner.A.W() > 0)
+								if (this.owner.A.Length() > 0)
 								{
 									this.owner.eox = (this.owner.s = true);
-									this.urlBuilder.S(this.owner.A.K());
+									this.urlBuilder.Set(this.owner.A.GetText());
 								}
 								else
 								{
@@ -399,45 +399,45 @@ namespace CloudStorage
 									switch (this.driveScope)
 									{
 									case 1:
-										if (this.owner.eoc.W() > 0)
+										if (this.owner.eoc.Length() > 0)
 										{
-											this.urlBuilder.S("/groups/");
+											this.urlBuilder.Set("/groups/");
 											// The group id goes in through eO, while the fixed
 											// text goes in through S and v. For example, id "g1"
 											// gives "/groups/" + eO("g1") + "/drives".
-											this.urlBuilder.eO(this.owner.eoc.K());
-											this.urlBuilder.v("/drives");
+											this.urlBuilder.eO(this.owner.eoc.GetText());
+											this.urlBuilder.Append("/drives");
 										}
 										else
 										{
-											this.urlBuilder.S("/drives");
+											this.urlBuilder.Set("/drives");
 										}
 										break;
 									case 2:
-										if (this.owner.eon.W() > 0)
+										if (this.owner.eon.Length() > 0)
 										{
-											this.urlBuilder.S("/sites/");
-											this.urlBuilder.eO(this.owner.eon.K());
-											this.urlBuilder.v("/drives");
+											this.urlBuilder.Set("/sites/");
+											this.urlBuilder.eO(this.owner.eon.GetText());
+											this.urlBuilder.Append("/drives");
 										}
 										else
 										{
-											this.urlBuilder.S("/sites/root/drives");
+											this.urlBuilder.Set("/sites/root/drives");
 										}
 										break;
 									default:
-										if (this.owner.eor.W() > 0)
+										if (this.owner.eor.Length() > 0)
 										{
 											// The user id fills the %s placeholder, for example
 											// "u1" gives "/users/u1/drives".
 											this.urlBuilder.I("/users/%s/drives", new object[]
 											{
-												this.owner.eor.K()
+												this.owner.eor.GetText()
 											});
 										}
 										else
 										{
-											this.urlBuilder.S("/me/drives");
+											this.urlBuilder.Set("/me/drives");
 										}
 										break;
 									}
@@ -448,7 +448,7 @@ namespace CloudStorage
 										this.owner.jI("$top", this.owner.eof);
 									}
 								}
-								awaiter = this.owner.T(this.urlBuilder.K(), 1, "").GetAwaiter();
+								awaiter = this.owner.T(this.urlBuilder.GetText(), 1, "").GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 0);
@@ -462,7 +462,7 @@ namespace CloudStorage
 							// dO runs unless iby is set and a continuation link was used. So a
 							// follow-up page with iby set keeps what earlier pages produced, and
 							// any first page starts fresh.
-							if (!this.owner.iby || this.owner.A.W() == 0)
+							if (!this.owner.iby || this.owner.A.Length() == 0)
 							{
 								this.owner.dO();
 							}
@@ -677,7 +677,7 @@ namespace CloudStorage
 										// jy checks that j is set before the flags are raised. A
 										// missing URL fails with this message and leaves eov, eox
 										// and eow as they were.
-										this.owner.jy(this.owner.j.K(), "CopyStatusURL must be set before calling this method.");
+										this.owner.jy(this.owner.j.GetText(), "CopyStatusURL must be set before calling this method.");
 										bool flag;
 										// All three flags are set to true before T runs, so the
 										// request is sent with them in effect. ResumeSession uses
@@ -685,7 +685,7 @@ namespace CloudStorage
 										this.owner.eov = (flag = true);
 										this.owner.eox = flag;
 										this.owner.eow = flag;
-										awaiter = this.owner.T(this.owner.j.K(), 1, "").GetAwaiter();
+										awaiter = this.owner.T(this.owner.j.GetText(), 1, "").GetAwaiter();
 										if (!awaiter.IsCompleted)
 										{
 											this.State = (num = 0);
@@ -736,7 +736,7 @@ namespace CloudStorage
 							// get a number.
 							if (this.needsPercentFallback)
 							{
-								this.owner.O.S("0.0");
+								this.owner.O.Set("0.0");
 							}
 							awaiter2 = this.owner.c("/json/status", this.owner.k).GetAwaiter();
 							if (!awaiter2.IsCompleted)
@@ -753,7 +753,7 @@ namespace CloudStorage
 						// not survive.
 						if (!this.statusCompleted)
 						{
-							this.owner.k.D();
+							this.owner.k.Clear();
 						}
 						awaiter2 = this.owner.c("/json/resourceId", this.owner.eny).GetAwaiter();
 						if (!awaiter2.IsCompleted)
@@ -768,19 +768,19 @@ namespace CloudStorage
 					this.hasResourceId = awaiter2.GetResult();
 					if (!this.hasResourceId)
 					{
-						this.owner.eny.D();
+						this.owner.eny.Clear();
 					}
 					// A non-empty resource id overrides whatever status the service sent and
 					// forces "completed". A "completed" status, whether sent or forced, then
 					// forces O to "100.0". For example, status "inProgress" with percent "40.0"
 					// and a resourceId yields "completed" and "100.0".
-					if (this.owner.eny.W() > 0)
+					if (this.owner.eny.Length() > 0)
 					{
-						this.owner.k.S("completed");
+						this.owner.k.Set("completed");
 					}
 					if (this.owner.k.Z("completed"))
 					{
-						this.owner.O.S("100.0");
+						this.owner.O.Set("100.0");
 					}
 				}
 				catch (Exception exception)
@@ -814,12 +814,12 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.jy(this.owner.eol.K(), "ResumeURL must be set before calling this method.");
+						this.owner.jy(this.owner.eol.GetText(), "ResumeURL must be set before calling this method.");
 						bool flag;
 						this.owner.eov = (flag = true);
 						this.owner.eox = flag;
 						this.owner.eow = flag;
-						awaiter = this.owner.T(this.owner.eol.K(), 1, "").GetAwaiter();
+						awaiter = this.owner.T(this.owner.eol.GetText(), 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -970,9 +970,9 @@ namespace CloudStorage
 								// A path that starts with the eob prefix is taken as a full URL.
 								// It is used unchanged and sets eox and eov. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
-								if (((CharsetHolder)this.owner).W(this.requestPath) >= this.owner.eob.W() && ((CharsetHolder)this.owner).W(this.owner.eob.K(), this.requestPath, this.owner.eob.W()) == 0)
+								if (((CharsetHolder)this.owner).W(this.requestPath) >= this.owner.eob.Length() && ((CharsetHolder)this.owner).W(this.owner.eob.GetText(), this.requestPath, this.owner.eob.Length()) == 0)
 								{
-									this.urlBuilder.S(this.requestPath);
+									this.urlBuilder.Set(this.requestPath);
 									this.owner.eox = (this.owner.eov = true);
 								}
 								else
@@ -982,14 +982,14 @@ namespace CloudStorage
 									// is.
 									if (this.requestPath[0] != '/')
 									{
-										this.urlBuilder.r('/');
+										this.urlBuilder.Append('/');
 									}
-									this.urlBuilder.v(this.requestPath);
+									this.urlBuilder.Append(this.requestPath);
 								}
 								// U is reset with false, -1 and false before every send, so
 								// options from an earlier request do not carry over into this one.
 								this.owner.U(false, -1L, false);
-								awaiter = this.owner.p(this.urlBuilder.K(), this.httpMethod, this.content, false).GetAwaiter();
+								awaiter = this.owner.p(this.urlBuilder.GetText(), this.httpMethod, this.content, false).GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 0);
@@ -1082,7 +1082,7 @@ namespace CloudStorage
 							this.owner.II();
 							// c returns null when nothing matches. The item is then reported with
 							// error 604 instead of being dereferenced.
-							this.item = this.owner.c(this.owner.eoi.K(), this.owner.E.K());
+							this.item = this.owner.c(this.owner.eoi.GetText(), this.owner.E.GetText());
 							if (this.item == null)
 							{
 								this.errorBuilder = new TextBuffer2();
@@ -1090,13 +1090,13 @@ namespace CloudStorage
 								// collection property with the specified resource id." The message
 								// says "path" when eoi is empty, which matches which key was used
 								// for the lookup.
-								this.errorBuilder.S("Could not find an item in the Resource");
-								this.errorBuilder.v("s collection property");
-								this.errorBuilder.M(" with the specified resource %s.", new object[]
+								this.errorBuilder.Set("Could not find an item in the Resource");
+								this.errorBuilder.Append("s collection property");
+								this.errorBuilder.AppendFormat(" with the specified resource %s.", new object[]
 								{
-									(this.owner.eoi.W() > 0) ? "id" : "path"
+									(this.owner.eoi.Length() > 0) ? "id" : "path"
 								});
-								throw new ApiException(604, this.errorBuilder.K());
+								throw new ApiException(604, this.errorBuilder.GetText());
 							}
 							awaiter = this.owner.cV(this.item).GetAwaiter();
 							if (!awaiter.IsCompleted)

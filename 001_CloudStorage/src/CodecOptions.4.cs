@@ -286,12 +286,12 @@ namespace CloudStorage {
                 int handled, basicCount, delta;
                 for (int i = 0; i < input.Length; i++) {
                     if (input[i] < 128) { // basic
-                        output.r(input[i]);
+                        output.Append(input[i]);
                     }
                 }
                 // if there were ascii chars append a '-'
-                handled = basicCount = output.W();
-                if (basicCount > 0) output.r('-');
+                handled = basicCount = output.Length();
+                if (basicCount > 0) output.Append('-');
                 delta = 0;
                 // main encoding loop : encode calculated delta
                 while (handled < input.Length) {
@@ -318,11 +318,11 @@ namespace CloudStorage {
                                 if (remaining < threshold) {
                                     break;
                                 }
-                                output.r(PunycodeDigitChar(threshold + (remaining - threshold) % (36 - threshold)));
+                                output.Append(PunycodeDigitChar(threshold + (remaining - threshold) % (36 - threshold)));
                                 remaining = (remaining - threshold) / (36 - threshold);
                                 step += 36;
                             }
-                            output.r(PunycodeDigitChar(remaining));
+                            output.Append(PunycodeDigitChar(remaining));
                             // calculate new bias for new unicode value
                             bias = PunycodeAdapt(delta, handled + 1, handled == basicCount);
                             delta = 0;
@@ -332,7 +332,7 @@ namespace CloudStorage {
                     delta++;
                     codePoint++;
                 }
-                return output.K();
+                return output.GetText();
             }
         }
 

@@ -4,21 +4,21 @@ namespace CloudStorage {
 	/// J last name, e company, o email, b creation date.</summary>
 	internal sealed partial class ContactFieldSink {
 		public void C() { Reset(); }
-		public void e(string value) { text1.S(value); }
-		public string Y() { return text1.K(); }
-		public void K(string value) { text2.S(value); }
-		public string S() { return text2.K(); }
-		public void H(string value) { text3.S(value); }
-		public string J() { return text3.K(); }
-		public void v(string value) { text4.S(value); }
-		public string e() { return text4.K(); }
-		public void p(string value) { text5.S(value); }
-		public string o() { return text5.K(); }
-		public void r(string value) { text6.S(value); }
-		public string b() { return text6.K(); }
-		public string GetFirstName() { return text2.K(); }
-		public string GetLastName() { return text3.K(); }
-		public string GetCompany() { return text4.K(); }
-		public string GetEmail() { return text5.K(); }
+		public void e(string value) { text1.Set(value); }
+		public string Y() { return text1.GetText(); }
+		public void K(string value) { text2.Set(value); }
+		public string S() { return text2.GetText(); }
+		public void H(string value) { text3.Set(value); }
+		public string J() { return text3.GetText(); }
+		public void v(string value) { text4.Set(value); }
+		public string e() { return text4.GetText(); }
+		public void p(string value) { text5.Set(value); }
+		public string o() { return text5.GetText(); }
+		public void r(string value) { text6.Set(value); }
+		public string b() { return text6.GetText(); }
+		public string GetFirstName() { return text2.GetText(); }
+		public string GetLastName() { return text3.GetText(); }
+		public string GetCompany() { return text4.GetText(); }
+		public string GetEmail() { return text5.GetText(); }
 	}
 }

@@ -16,48 +16,48 @@ namespace CloudStorage
 			this.Reset();
 		}
 		public void Reset() {
-			text1.D();
-			text2.D();
-			this.text3.D();
-			this.text4.D();
-			text5.D();
-			text6.D();
+			text1.Clear();
+			text2.Clear();
+			this.text3.Clear();
+			this.text4.Clear();
+			text5.Clear();
+			text6.Clear();
 		}
 		public string GetText1() {
-			return this.text1.K();
+			return this.text1.GetText();
 		}
 		public void SetText1(string value) {
-			this.text1.S(value);
+			this.text1.Set(value);
 		}
 		public string GetText2() {
-			return this.text2.K();
+			return this.text2.GetText();
 		}
 		public void SetText2(string value) {
-			this.text2.S(value);
+			this.text2.Set(value);
 		}
 		public string GetText3() {
-			return this.text3.K();
+			return this.text3.GetText();
 		}
 		public void SetText3(string value) {
-			this.text3.S(value);
+			this.text3.Set(value);
 		}
 		public string GetText4() {
-			return this.text4.K();
+			return this.text4.GetText();
 		}
 		public void SetText4(string value) {
-			this.text4.S(value);
+			this.text4.Set(value);
 		}
 		public string GetText5() {
-			return this.text5.K();
+			return this.text5.GetText();
 		}
 		public void SetText5(string value) {
-			this.text5.S(value);
+			this.text5.Set(value);
 		}
 		public string GetText6() {
-			return this.text6.K();
+			return this.text6.GetText();
 		}
 		public void SetText6(string value) {
-			this.text6.S(value);
+			this.text6.Set(value);
 		}
 		public Object Clone() {
 			return this.MemberwiseClone();

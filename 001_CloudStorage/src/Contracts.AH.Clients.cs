@@ -28,9 +28,9 @@ namespace CloudStorage {
 		protected internal virtual Task ApplyQueryAsync(TextBuffer2 query) {
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
-				query.r(query.K().IndexOf('?') < 0 ? '?' : '&');
+				query.Append(query.GetText().IndexOf('?') < 0 ? '?' : '&');
 				query.eO(param.x());
-				query.r('=');
+				query.Append('=');
 				query.eO(param.I());
 			}
 			return Task.FromResult(0);
@@ -48,7 +48,7 @@ namespace CloudStorage {
 		}
 		public virtual new string dy() { return base.dy(); }
 		/// <summary>A GET of the URL in request, the body read into the JSON reader.</summary>
-		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.K(), 1, ""); }
+		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.GetText(), 1, ""); }
 		/// <summary>The client's config level; the rest goes to the transfer settings.</summary>
 		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
 		public virtual new void GB(string value) { base.GB(value); }
@@ -58,7 +58,7 @@ namespace CloudStorage {
 		protected internal virtual Task<string> GetConfigValueAsync(CommandRequest request) { return ExecuteRequestAsync(request); }
 		/// <summary>An error response: its JSON message (error.message, message, error_description or error) as error 600.</summary>
 		protected internal virtual async Task HandleRemoteErrorAsync(TextBuffer2 response) {
-			string text = response.K();
+			string text = response.GetText();
 			string message = text;
 			try {
 				await ResponseJson.cM(text);
@@ -75,7 +75,7 @@ namespace CloudStorage {
 		}
 		/// <summary>A JSON response body goes into the reader; any other body leaves it empty.</summary>
 		protected internal virtual async Task ParseResponseAsync(TextBuffer2 response) {
-			string text = response.K().Trim();
+			string text = response.GetText().Trim();
 			ResponseJson.r();
 			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.cM(text);
 		}
@@ -211,7 +211,7 @@ namespace CloudStorage {
 		/// <summary>An error response: the service's error header first (CheckServerError), then the XML Code and Message.</summary>
 		protected internal override Task ReportErrorAsync(TextBuffer2 body) {
 			CheckServerError();
-			string message = body.K();
+			string message = body.GetText();
 			try {
 				Load(message);
 				System.Xml.XmlNode code = responseXml.SelectSingleNode("/Error/Code");
@@ -223,7 +223,7 @@ namespace CloudStorage {
 		}
 		/// <summary>An XML response body goes into the reader; any other body leaves it empty.</summary>
 		protected internal override Task SendBodyAsync(TextBuffer2 body) {
-			string text = body.K().Trim();
+			string text = body.GetText().Trim();
 			responseXml = null;
 			selected = null;
 			if (text.StartsWith("<", StringComparison.Ordinal)) Load(text);
@@ -264,7 +264,7 @@ namespace CloudStorage {
 			System.Xml.XmlNode node = Find(path);
 			if (node == null) return Task.FromResult(false);
 			selected = node;
-			value.S(node.InnerText);
+			value.Set(node.InnerText);
 			return Task.FromResult(true);
 		}
 		public new void GB(string value) { base.GB(value); }
@@ -285,7 +285,7 @@ namespace CloudStorage {
 		/// <summary>Reads the text at path + sub into target ("" when absent).</summary>
 		public void U(string name, string value, TextBuffer2 target) {
 			System.Xml.XmlNode node = Find(name + value);
-			target.S(node == null ? "" : node.InnerText);
+			target.Set(node == null ? "" : node.InnerText);
 		}
 		/// <summary>Selects the index-th (1-based) child of path.</summary>
 		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }

@@ -90,7 +90,7 @@ namespace CloudStorage {
 		public virtual void ResetState() {
 			j = "";
 			k = "";
-			RangeHeader.S("");
+			RangeHeader.Set("");
 			ResponseTarget = null;
 		}
 	}

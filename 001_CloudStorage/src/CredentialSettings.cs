@@ -10,42 +10,42 @@ namespace CloudStorage {
     /// </summary>
     private int authMechanism;
     public void ResetAll() {
-      this.userName.D();
-      this.password.D();
-      this.authSource.D();
-      this.authDatabase.D();
+      this.userName.Clear();
+      this.password.Clear();
+      this.authSource.Clear();
+      this.authDatabase.Clear();
       // Zero is the lowest accepted mechanism value and also the int default, so a reset object
       // matches a newly built one for this field.
       authMechanism = 0;
-      serviceName.D();
-      realm.D();
-      applicationName.D();
-      proxyHost.D();
-      replicaSetName.D();
+      serviceName.Clear();
+      realm.Clear();
+      applicationName.Clear();
+      proxyHost.Clear();
+      replicaSetName.Clear();
     }
     public string GetUserName() {
-      return this.userName.K();
+      return this.userName.GetText();
     }
     public void SetUserName(string value) {
-      this.userName.S(value);
+      this.userName.Set(value);
     }
     public string GetPassword() {
-      return this.password.K();
+      return this.password.GetText();
     }
     public void SetPassword(string value) {
-      this.password.S(value);
+      this.password.Set(value);
     }
     public string GetAuthSource() {
-      return this.authSource.K();
+      return this.authSource.GetText();
     }
     public void SetAuthSource(string value) {
-      this.authSource.S(value);
+      this.authSource.Set(value);
     }
     public string GetAuthDatabase() {
-      return this.authDatabase.K();
+      return this.authDatabase.GetText();
     }
     public void SetAuthDatabase(string value) {
-      this.authDatabase.S(value);
+      this.authDatabase.Set(value);
     }
     public int GetAuthMechanism() {
       return authMechanism;
@@ -59,34 +59,34 @@ namespace CloudStorage {
       authMechanism = value;
     }
     public string GetServiceName() {
-      return serviceName.K();
+      return serviceName.GetText();
     }
     public void SetServiceName(string value) {
-      serviceName.S(value);
+      serviceName.Set(value);
     }
     public string GetRealm() {
-      return realm.K();
+      return realm.GetText();
     }
     public void SetRealm(string value) {
-      realm.S(value);
+      realm.Set(value);
     }
     public string GetApplicationName() {
-      return applicationName.K();
+      return applicationName.GetText();
     }
     public void SetApplicationName(string value) {
-      applicationName.S(value);
+      applicationName.Set(value);
     }
     public string GetProxyHost() {
-      return proxyHost.K();
+      return proxyHost.GetText();
     }
     public void SetProxyHost(string value) {
-      proxyHost.S(value);
+      proxyHost.Set(value);
     }
     public string GetReplicaSetName() {
-      return replicaSetName.K();
+      return replicaSetName.GetText();
     }
     public void SetReplicaSetName(string value) {
-      replicaSetName.S(value);
+      replicaSetName.Set(value);
     }
     public object Clone() {
       // MemberwiseClone makes a shallow copy, so the clone shares the same TextBuffer2 objects as

@@ -32,20 +32,20 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
         case 0:
           // A "latest" value is sent as the token query parameter and then cleared, so it is sent
           // once.
-          if(enx.ev("latest"))
+          if(enx.IsEqual("latest"))
           {
             jR("token", "latest");
-            enx.D();
+            enx.Clear();
           }
           // A stored next link takes precedence over a stored delta link; only with neither is a
           // fresh delta URL built.
-          if(enx.W() > 0)
+          if(enx.Length() > 0)
           {
-            buffer.S(enx.K());
+            buffer.Set(enx.GetText());
           }
-          else if(eog.W() > 0)
+          else if(eog.Length() > 0)
           {
-            buffer.S(eog.K());
+            buffer.Set(eog.GetText());
           }
           else
           {
@@ -56,9 +56,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 1:
-          if(N.W() > 0)
+          if(N.Length() > 0)
           {
-            buffer.S(N.K());
+            buffer.Set(N.GetText());
           }
           else
           {
@@ -67,32 +67,32 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 3:
-          if(N.W() > 0)
+          if(N.Length() > 0)
           {
-            buffer.S(N.K());
+            buffer.Set(N.GetText());
           }
           else
           {
-            if(eor.W() > 0)
+            if(eor.Length() > 0)
             {
-              buffer.I("/users/%s/drive/sharedWithMe", ((object)eor.K()));
+              buffer.I("/users/%s/drive/sharedWithMe", ((object)eor.GetText()));
             }
             else
-            { buffer.S("/me/drive/sharedWithMe"); }
+            { buffer.Set("/me/drive/sharedWithMe"); }
             flagA = false;
           }
           break;
         case 2:
-          if(eom.W() > 0)
+          if(eom.Length() > 0)
           {
-            buffer.S(eom.K());
+            buffer.Set(eom.GetText());
           }
           else
           {
             X("search", "", buffer);
-            buffer.v("(q='");
+            buffer.Append("(q='");
             buffer.eO(searchText);
-            buffer.v("')");
+            buffer.Append("')");
             flagA = false;
           }
           break;
@@ -105,7 +105,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       eox = s = flagA;
 
-      await T(buffer.K(), 1, "");
+      await T(buffer.GetText(), 1, "");
 
       // When iby is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
@@ -167,7 +167,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       {
         item = new SessionInfo();
         requestBuilder.I("/json/value/[%d]", ((object)index));
-        await R(requestBuilder.K(), item);
+        await R(requestBuilder.GetText(), item);
         Gf(item);
         u(item.W(), item.x(), item.D(), item.n(), item.I(), item.b());
         item = null;
@@ -222,7 +222,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
         item = new ItemSink();
         // When eoe is set, the item data is read from the element's remoteItem object.
         requestBuilder.I((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
-        await q(requestBuilder.K(), item);
+        await q(requestBuilder.GetText(), item);
         Gm(item);
         FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());
         item = null;

@@ -185,17 +185,17 @@ namespace CloudStorage {
 						hasParentPath = found;
 						if (hasParentPath)
 						{
-							pathBuilder.S(((ClientBase)Owner).I());
+							pathBuilder.Set(((ClientBase)Owner).I());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
 							Sink.Z(pathBuilder.ek(pathBuilder.eM(':') + 1));
-							if (pathBuilder.W() > 0)
+							if (pathBuilder.Length() > 0)
 							{
 								// Joins the parent value and the name as "parent/name" only when
 								// the trimmed parent path is non-empty, so items at the top level
 								// keep the empty value set in step 13.
 								pathBuilder.I("%s/%s", new object[] { Sink.pq(), Sink.pp() });
-								Sink.NU(pathBuilder.K());
+								Sink.NU(pathBuilder.GetText());
 							}
 						}
 						break;
@@ -298,16 +298,16 @@ namespace CloudStorage {
 				requestBuffer = new TextBuffer2();
 				headerBuffer = new TextBuffer2();
 				parentBuffer = new TextBuffer2();
-				parentBuffer.S(Owner.GetOtherHeaders());
-				headerBuffer.S(Owner.GetOtherHeaders());
+				parentBuffer.Set(Owner.GetOtherHeaders());
+				headerBuffer.Set(Owner.GetOtherHeaders());
 				// Extra headers must end with CRLF before the If-Match line is appended, or the
 				// two lines would run together.
-				if (headerBuffer.W() > 0 && !headerBuffer.ee("\r\n"))
-					headerBuffer.v("\r\n");
+				if (headerBuffer.Length() > 0 && !headerBuffer.EndsWith("\r\n"))
+					headerBuffer.Append("\r\n");
 				// When the session is not an overwrite and the item has a non-empty K value, that
 				// value is sent as If-Match, so the request only applies to the expected version.
 				if (!isOverwrite && ((CharsetHolder)Owner).W(Sink.K()) > 0)
-					headerBuffer.M("If-Match: %s\r\n", new object[] { Sink.K() });
+					headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Sink.K() });
 				if (isOverwrite)
 					Owner.X("createUploadSession", Sink.pp(), requestBuffer);
 				else
@@ -319,18 +319,18 @@ namespace CloudStorage {
 				await Owner.dud.Lq();
 				// Overwrite sessions use the configured conflict behaviour; all other sessions
 				// always send "replace".
-				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.K() : "replace", 2);
+				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
 				if (isOverwrite)
 				{
 					await Owner.dud.J("name", Sink.pp(), 2);
 					// The fileSystemInfo block is written only when at least one of the two
 					// timestamps is set.
-					if (Owner.eoo.W() > 0 || Owner.eop.W() > 0)
+					if (Owner.eoo.Length() > 0 || Owner.eop.Length() > 0)
 					{
 						await Owner.dud.W("fileSystemInfo");
 						await Owner.dud.Lq();
-						await ((ClientBase)Owner).f("createdDateTime", Owner.eoo.K(), 2);
-						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.eop.K(), 2);
+						await ((ClientBase)Owner).f("createdDateTime", Owner.eoo.GetText(), 2);
+						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.eop.GetText(), 2);
 						await Owner.dud.LE();
 					}
 				}
@@ -340,12 +340,12 @@ namespace CloudStorage {
 				// the earlier value even if the request throws.
 				try
 				{
-					Owner.SetOtherHeaders(headerBuffer.K());
-					await Owner.T(requestBuffer.K(), 2, Owner.dud.r());
+					Owner.SetOtherHeaders(headerBuffer.GetText());
+					await Owner.T(requestBuffer.GetText(), 2, Owner.dud.r());
 				}
 				finally
 				{
-					Owner.SetOtherHeaders(parentBuffer.K());
+					Owner.SetOtherHeaders(parentBuffer.GetText());
 				}
 				// A session counts as valid only when both expirationDateTime and uploadUrl are
 				// present; if either is missing, an ApiException with code 600 is raised.
@@ -416,17 +416,17 @@ namespace CloudStorage {
 			{
 				// Only the literal "root" is resolved; any other value is left unchanged and no
 				// request is sent.
-				if (!Buffer.ev("root"))
+				if (!Buffer.IsEqual("root"))
 					return;
 				pathBuilder = new TextBuffer2();
 				Owner.ct(pathBuilder);
-				pathBuilder.v("/root");
+				pathBuilder.Append("/root");
 				// Asks for only the id field, so the reply carries just the value that is read
 				// back into Buffer.
 				Owner.jR("$select", "id");
-				await Owner.T(pathBuilder.K(), 1, "");
+				await Owner.T(pathBuilder.GetText(), 1, "");
 				Owner.v("/json/id");
-				Buffer.S(((ClientBase)Owner).I());
+				Buffer.Set(((ClientBase)Owner).I());
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)

@@ -13,7 +13,7 @@ namespace CloudStorage {
         async Task ContentReader(ItemSink Item, bool IsNewUpload) {
             // Resuming from a nonzero StartByte is only possible when a resume URL is already
             // held; otherwise error 609 is thrown before any I/O.
-            if (AutoCloseFlag && StartByte > 0 && eol.W() == 0)
+            if (AutoCloseFlag && StartByte > 0 && eol.Length() == 0)
                 throw new ApiException(609, "ResumeURL must be set before attempting to resume an upload.");
             ValidateLocalFileReadable();
             TextBuffer2 tempFile = new TextBuffer2();
@@ -26,9 +26,9 @@ namespace CloudStorage {
                 // re-read from that file rather than taken from the source.
                 if ((byteCount > 0 || UploadStream != null) && IsEncryptionConfigured()) {
                     GenerateTempPath(tempFile);
-                    await ProcessFileAsync(tempFile.K(), true, eok, UploadStream);
+                    await ProcessFileAsync(tempFile.GetText(), true, eok, UploadStream);
                     hasUploaded = true;
-                    byteCount = GetFileSize(tempFile.K());
+                    byteCount = GetFileSize(tempFile.GetText());
                 }
                 TextBuffer2 contentType = new TextBuffer2();
                 TextBuffer2 metadataBuffer = new TextBuffer2();
@@ -36,8 +36,8 @@ namespace CloudStorage {
                 // the finally block, so a failed upload leaves the client's settings unchanged.
                 int chunkIndex = tX();
                 try {
-                    contentType.S(eV());
-                    metadataBuffer.S(GetOtherHeaders());
+                    contentType.Set(eV());
+                    metadataBuffer.Set(GetOtherHeaders());
                     ClearLogs();
                     LogRequestResponse = true;
                     // Zero-byte content is sent directly to the item's content path, with no
@@ -46,11 +46,11 @@ namespace CloudStorage {
                         TextBuffer2 contentBuffer = new TextBuffer2();
                         X("content", Item.pp(), contentBuffer);
                         Ij();
-                        AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.K());
+                        AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
                         LX("application/octet-stream");
                         try {
                             BeginNestedProgress(0);
-                            await SendCommandAsync(contentBuffer.K(), 5, "");
+                            await SendCommandAsync(contentBuffer.GetText(), 5, "");
                         } finally {
                             EndProgress();
                         }
@@ -60,23 +60,23 @@ namespace CloudStorage {
                         LX("application/octet-stream");
                         if (AutoCloseFlag) {
                             iS(0);
-                            await TransferFileAsync(byteCount, eok, tempFile.K());
+                            await TransferFileAsync(byteCount, eok, tempFile.GetText());
                         }
                         else
-                            await U(byteCount, tempFile.K());
+                            await U(byteCount, tempFile.GetText());
                     }
                     else {
                         LX("application/octet-stream");
                         iS(0);
-                        await TransferFileAsync(byteCount, eok, tempFile.K());
+                        await TransferFileAsync(byteCount, eok, tempFile.GetText());
                     }
                 }
                 finally {
                     // The temporary file is removed only when this call created it.
                     if (hasUploaded)
-                        DeleteFileQuietly(tempFile.K());
-                    LX(contentType.K());
-                    SetOtherHeaders(metadataBuffer.K());
+                        DeleteFileQuietly(tempFile.GetText());
+                    LX(contentType.GetText());
+                    SetOtherHeaders(metadataBuffer.GetText());
                     iS(chunkIndex);
                     LogRequestResponse = false;
                     ResetRequestState();
@@ -89,67 +89,67 @@ namespace CloudStorage {
             TextBuffer2 headerBuffer = new TextBuffer2();
             TextBuffer2 nameBuffer = new TextBuffer2();
             TextBuffer2 pathBuffer = new TextBuffer2();
-            nameBuffer.S(GetOtherHeaders());
-            headerBuffer.S(GetOtherHeaders());
+            nameBuffer.Set(GetOtherHeaders());
+            headerBuffer.Set(GetOtherHeaders());
             // A CRLF is appended so the If-Match line starts on its own header line.
-            if (headerBuffer.W() > 0 && !headerBuffer.ee("\r\n"))
-               headerBuffer.v("\r\n");
+            if (headerBuffer.Length() > 0 && !headerBuffer.EndsWith("\r\n"))
+               headerBuffer.Append("\r\n");
             // The If-Match header is added only when the item carries a non-empty value for it.
             if (((CharsetHolder)this).W(Item.K()) > 0)
-                headerBuffer.M("If-Match: %s\r\n", new object[] { Item.K() });
+                headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.K() });
             H("", Item.g(), Item.pd(), responseBuffer);
             Ij();
             ((ClientBase)this).K();
             await dud.Lq();
 
-            await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.K(), 2);
+            await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
             await dud.J("name", Item.pp(), 2);
             await ((ClientBase)this).f("description", Item.I(), 2);
-            pathBuffer.S(Item.pC());
+            pathBuffer.Set(Item.pC());
             await cR(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
             // "/drive/root:" path reference.
-            if (pathBuffer.W() > 0) {
+            if (pathBuffer.Length() > 0) {
                 await dud.W("parentReference");
                 await dud.Lq();
 
-                await dud.J("id", pathBuffer.K(), 2);
+                await dud.J("id", pathBuffer.GetText(), 2);
                 await dud.LE();
                 
             }
             else if (((CharsetHolder)this).W(Item.pq()) > 0) {
-                pathBuffer.S("/drive/root:");
-                pathBuffer.v(Item.pq());
+                pathBuffer.Set("/drive/root:");
+                pathBuffer.Append(Item.pq());
                 await dud.W("parentReference");
                 await dud.Lq();
-                await dud.J("path", pathBuffer.K(), 2);
+                await dud.J("path", pathBuffer.GetText(), 2);
                 await dud.LE();
 
             }
             // fileSystemInfo is written only when a created or modified timestamp was supplied.
-            if (eoo.W() > 0 || eop.W() > 0) {
+            if (eoo.Length() > 0 || eop.Length() > 0) {
                 await dud.W("fileSystemInfo");
                 await dud.Lq();
 
-                await ((ClientBase)this).f("createdDateTime", eoo.K(), 2);
-                await ((ClientBase)this).f("lastModifiedDateTime", eop.K(), 2);
+                await ((ClientBase)this).f("createdDateTime", eoo.GetText(), 2);
+                await ((ClientBase)this).f("lastModifiedDateTime", eop.GetText(), 2);
                 await dud.LE();
 
             }
             await dud.LE();
             try {
-                SetOtherHeaders(headerBuffer.K());
-                await SendCommandAsync(responseBuffer.K(), 7, dud.r());
+                SetOtherHeaders(headerBuffer.GetText());
+                await SendCommandAsync(responseBuffer.GetText(), 7, dud.r());
             }
             finally {
                 // The previous extra headers are restored even if the request throws.
-                SetOtherHeaders(nameBuffer.K());
+                SetOtherHeaders(nameBuffer.GetText());
             }
             // The item's timestamps are updated only after the request succeeds.
-            if (eoo.W() > 0)
-                Item.b(eoo.K());
-            if (eop.W() > 0)
-                Item.T(eop.K());
+            if (eoo.Length() > 0)
+                Item.b(eoo.GetText());
+            if (eop.Length() > 0)
+                Item.T(eop.GetText());
         }
 
         async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {
@@ -162,9 +162,9 @@ namespace CloudStorage {
                     BeginNestedProgress(ChunkStart);
                     eow = eox = eov = true;
                     if (isFinal)
-                        await SendChunkAsync(eol.K(), 5, eok.b(), eok.r(), true);
+                        await SendChunkAsync(eol.GetText(), 5, eok.b(), eok.r(), true);
                     else
-                        await SendCommandAsync(eol.K(), 5, "");
+                        await SendCommandAsync(eol.GetText(), 5, "");
                 }
                 finally {
                     EndProgress();
@@ -175,13 +175,13 @@ namespace CloudStorage {
         async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
             eow = eox = eov = true;
             q(StartByte, StartByte + Chunk.r() - 1, TargetOffset);
-            await SendChunkAsync(eol.K(), 5, Chunk.b(), Chunk.r(), true);
+            await SendChunkAsync(eol.GetText(), 5, Chunk.b(), Chunk.r(), true);
             // StartByte advances only after the chunk has been sent, so a failed send leaves the
             // resume point unchanged.
             StartByte = TargetOffset;
             TextBuffer2 responseBuffer = new TextBuffer2();
-            responseBuffer.S(te());
-            if (responseBuffer.eJ("202"))
+            responseBuffer.Set(te());
+            if (responseBuffer.Contains("202"))
                 Ix();
         }
 
@@ -189,7 +189,7 @@ namespace CloudStorage {
             // A negative Length means the whole Data array is sent.
             if (Length < 0)
                 Length = Data.Length;
-            if (eou.x() && !eow && enw.W() == 0) {
+            if (eou.x() && !eow && enw.Length() == 0) {
                 if (eou.I())
                     await eou.v(false);
                 ce(eou.M());
@@ -198,18 +198,18 @@ namespace CloudStorage {
             TextBuffer2 extraBuffer = new TextBuffer2();
             try {
                 if (eow) {
-                    extraBuffer.S(IR());
+                    extraBuffer.Set(IR());
                     ce("");
                 }
                 i(Path, headerBuffer);
-                LW(headerBuffer.K());
+                LW(headerBuffer.GetText());
                 x(Data, 0, Length);
                 await SendWithRetryAsync(Attempts, UseFallback);
             }
             finally {
                 // The value saved above is put back only if one was saved.
-                if (extraBuffer.W() > 0)
-                    ce(extraBuffer.K());
+                if (extraBuffer.Length() > 0)
+                    ce(extraBuffer.GetText());
                 if (!LogRequestResponse)
                     ClearLogs();
                 LogTransfer();

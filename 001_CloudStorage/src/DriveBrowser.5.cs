@@ -16,28 +16,28 @@ namespace CloudStorage
       this.r();
       try
       {
-        this.due.p(response.K());
+        this.due.p(response.GetText());
         await this.due.LP();
-        message.S("Server Error");
+        message.Set("Server Error");
         if (await this.l("/json/error/code"))
-          message.M(" [%s]: ", new object[1]
+          message.AppendFormat(" [%s]: ", new object[1]
           {
             (object) this.I()
           });
         else
-          message.v(": ");
+          message.Append(": ");
         this.due.C("/json/error/message");
-        message.v(this.due.Y());
+        message.Append(this.due.Y());
       }
       catch (Exception ex)
       {
-        message.n(response.r());
+        message.Append(response.GetText());
       }
       // Access failures map to code 603 and everything else to 600, so callers can tell them
       // apart.
-      if (!message.eJ("accessDenied") && !message.eJ("unauthenticated") && !message.eJ("Unauthorized"))
-        throw new ApiException(600, message.K());
-      throw new ApiException(603, message.K());
+      if (!message.Contains("accessDenied") && !message.Contains("unauthenticated") && !message.Contains("Unauthorized"))
+        throw new ApiException(600, message.GetText());
+      throw new ApiException(603, message.GetText());
     }
   }
 }

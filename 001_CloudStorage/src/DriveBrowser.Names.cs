@@ -49,11 +49,11 @@ namespace CloudStorage {
 		private bool eox { get { return omitApiVersion; } set { omitApiVersion = value; } }
 		private new bool s { get { return skipQueryParams; } set { skipQueryParams = value; } }
 
-		private void U(string value) { enx.S(value); }
-		private new void g(string value) { eog.S(value); }
-		private void cf(string value) { N.S(value); }
-		private void cU(string value) { eom.S(value); }
-		private void b(string value) { A.S(value); }
+		private void U(string value) { enx.Set(value); }
+		private new void g(string value) { eog.Set(value); }
+		private void cf(string value) { N.Set(value); }
+		private void cU(string value) { eom.Set(value); }
+		private void b(string value) { A.Set(value); }
 
 		private string jf() { return GetRemoteId(); }
 		private string jR() { return GetRemotePath(); }
@@ -129,7 +129,7 @@ namespace CloudStorage {
 		private async Task X(string id, string path, string name, ItemSink item) {
 			TextBuffer2 url = new TextBuffer2();
 			BuildItemPath("", id, path, name, "", url);
-			await T(url.K(), 1, "");
+			await T(url.GetText(), 1, "");
 			await q("/json", item);
 		}
 
@@ -141,20 +141,20 @@ namespace CloudStorage {
 			TextBuffer2 saved = new TextBuffer2();
 			X("content", "", url);
 			ResumeIfNeeded(true);
-			saved.S(GetOtherHeaders());
+			saved.Set(GetOtherHeaders());
 			try {
 				if (StartByte > 0) {
-					headers.S(saved.K());
-					if (headers.W() > 0 && !headers.ee("\r\n")) headers.v("\r\n");
-					headers.v("Range: bytes=");
-					headers.J(StartByte);
-					headers.v("-\r\n");
-					SetOtherHeaders(headers.K());
+					headers.Set(saved.GetText());
+					if (headers.Length() > 0 && !headers.EndsWith("\r\n")) headers.Append("\r\n");
+					headers.Append("Range: bytes=");
+					headers.Append(StartByte);
+					headers.Append("-\r\n");
+					SetOtherHeaders(headers.GetText());
 				}
 				BeginTransferAt(true, size);
-				await SendRequestAsync2(url.K(), 1, "", false);
+				await SendRequestAsync2(url.GetText(), 1, "", false);
 			} finally {
-				SetOtherHeaders(saved.K());
+				SetOtherHeaders(saved.GetText());
 				FinishTransfer();
 			}
 			await StartUploadAsync(chunkBuffer, true);
@@ -165,7 +165,7 @@ namespace CloudStorage {
 		private async Task f(string parentId, string newName, bool copy) {
 			TextBuffer2 url = new TextBuffer2();
 			TextBuffer2 id = new TextBuffer2();
-			id.S(parentId);
+			id.Set(parentId);
 			await cR(id);
 			X(copy ? "copy" : "", "", url);
 			Ij();
@@ -173,14 +173,14 @@ namespace CloudStorage {
 			await dud.Lq();
 			await dud.W("parentReference");
 			await dud.Lq();
-			await dud.J("id", id.K(), 2);
+			await dud.J("id", id.GetText(), 2);
 			await dud.LE();
 			await dud.J("name", newName, 2);
-			if (!copy) await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.K(), 2);
-			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.K());
+			if (!copy) await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
+			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
 			await dud.LE();
-			await T(url.K(), copy ? 2 : 7, dud.r());
-			if (copy) j.S(GetHeaderValue("Location"));
+			await T(url.GetText(), copy ? 2 : 7, dud.r());
+			if (copy) j.Set(GetHeaderValue("Location"));
 		}
 
 		/// <summary>Downloads the file at path (FileDownloader's entry): resolves the item, then streams its content.</summary>

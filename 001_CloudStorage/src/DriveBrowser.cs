@@ -68,34 +68,34 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       renameOnConflict = false;
       LX("application/json");
       iS(1);
-      driveIdValue.D();
-      conflictBehavior.D();
-      driveNameValue.D();
-      driveTypeValue.S("0.0");
-      ownerValue.D();
-      sharedWithValue.D();
-      fileNameValue.D();
-      linkScopeValue.S("anonymous");
-      driveFolderValue.D();
+      driveIdValue.Clear();
+      conflictBehavior.Clear();
+      driveNameValue.Clear();
+      driveTypeValue.Set("0.0");
+      ownerValue.Clear();
+      sharedWithValue.Clear();
+      fileNameValue.Clear();
+      linkScopeValue.Set("anonymous");
+      driveFolderValue.Clear();
       entries.Clear();
-      rootPathValue.D();
-      baseUrlValue.S("https://graph.microsoft.com");
-      groupIdValue.D();
+      rootPathValue.Clear();
+      baseUrlValue.Set("https://graph.microsoft.com");
+      groupIdValue.Clear();
       AdditionalHeaders.Clear();
-      parentIdValue.D();
-      itemNameValue.D();
-      remoteIdValue.D();
-      remotePathValue.D();
+      parentIdValue.Clear();
+      itemNameValue.Clear();
+      remoteIdValue.Clear();
+      remotePathValue.Clear();
       resources.Clear();
       chunkBuffer.l();
-      uploadNameValue.D();
-      contentTypeValue.D();
-      contentLanguageValue.D();
-      siteIdValue.D();
-      siteNameValue.D();
-      searchTermValue.D();
-      expirationValue.D();
-      accessTokenValue.D();
+      uploadNameValue.Clear();
+      contentTypeValue.Clear();
+      contentLanguageValue.Clear();
+      siteIdValue.Clear();
+      siteNameValue.Clear();
+      searchTermValue.Clear();
+      expirationValue.Clear();
+      accessTokenValue.Clear();
       authClient.g("https://login.microsoftonline.com/common/oauth2/v2.0/authorize", "https://login.microsoftonline.com/common/oauth2/v2.0/token", "");
   }
   
@@ -105,18 +105,18 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   public override void GB(string value)
   {
       // The token is kept locally so that dy returns it, and is also passed to the base client.
-      accessTokenValue.S(value);
+      accessTokenValue.Set(value);
       base.GB(value);
   }
   
   public override string dy()
   {
-      return accessTokenValue.K();
+      return accessTokenValue.GetText();
   }
   
   public string GetDriveId()
   {
-      return driveIdValue.K();
+      return driveIdValue.GetText();
   }
   
   /// <summary>
@@ -129,22 +129,22 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       {
           SetParentId("");
       }
-      driveIdValue.S(value);
+      driveIdValue.Set(value);
   }
   
   public string GetDriveName()
   {
-      return driveNameValue.K();
+      return driveNameValue.GetText();
   }
   
   public string GetDriveType()
   {
-      return driveTypeValue.K();
+      return driveTypeValue.GetText();
   }
   
   public string GetOwner()
   {
-      return ownerValue.K();
+      return ownerValue.GetText();
   }
   
   /// <summary>
@@ -152,28 +152,28 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public string GetLinkScope()
   {
-      return linkScopeValue.K();
+      return linkScopeValue.GetText();
   }
   
   public void SetLinkScope(string value)
   {
       TextBuffer2 scope = new TextBuffer2();
-      scope.S(value);
+      scope.Set(value);
       scope.Y();
       // Only these two scopes are accepted. The stored value is the processed copy, not the raw
       // argument.
       if (!scope.Z("anonymous") && !scope.Z("organization")) throw new ApiException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
-      linkScopeValue.S(scope.K());
+      linkScopeValue.Set(scope.GetText());
   }
   
   public string GetDriveFolder()
   {
-      return driveFolderValue.K();
+      return driveFolderValue.GetText();
   }
   
   public void SetDriveFolder(string value)
   {
-      driveFolderValue.S(value);
+      driveFolderValue.Set(value);
   }
   
   public virtual ObjectList2 GetEntries()
@@ -183,12 +183,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetRootPath()
   {
-      return rootPathValue.K();
+      return rootPathValue.GetText();
   }
   
   public void SetRootPath(string value)
   {
-      rootPathValue.S(value);
+      rootPathValue.Set(value);
   }
   
   /// <summary>
@@ -196,7 +196,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public string GetBaseUrl()
   {
-      return baseUrlValue.K();
+      return baseUrlValue.GetText();
   }
   
   /// <summary>
@@ -205,15 +205,15 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public void SetBaseUrl(string value)
   {
-      baseUrlValue.S(value);
+      baseUrlValue.Set(value);
       baseUrlValue.x();
-      if (baseUrlValue.W() == 0)
+      if (baseUrlValue.Length() == 0)
       {
-          baseUrlValue.S("https://graph.microsoft.com");
+          baseUrlValue.Set("https://graph.microsoft.com");
       }
-      else if (baseUrlValue.ee("/"))
+      else if (baseUrlValue.EndsWith("/"))
       {
-          baseUrlValue.n(0, baseUrlValue.W() - 1);
+          baseUrlValue.n(0, baseUrlValue.Length() - 1);
       }
   }
   
@@ -249,7 +249,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetParentId()
   {
-      return parentIdValue.K();
+      return parentIdValue.GetText();
   }
   
   public void SetParentId(string value)
@@ -259,7 +259,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       {
           SetDriveId("");
       }
-      parentIdValue.S(value);
+      parentIdValue.Set(value);
   }
   
   public ObjectList2 GetCustomQueryOptions()
@@ -269,22 +269,22 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetItemName()
   {
-      return RangeHeader.K();
+      return RangeHeader.GetText();
   }
   
   public void SetItemName(string value)
   {
-      RangeHeader.S(value);
+      RangeHeader.Set(value);
   }
   
   public string GetRemoteId()
   {
-      return remoteIdValue.K();
+      return remoteIdValue.GetText();
   }
   
   public void SetRemoteId(string value)
   {
-      remoteIdValue.S(value);
+      remoteIdValue.Set(value);
   }
   
   /// <summary>
@@ -292,12 +292,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public string GetRemotePath()
   {
-      return this.remotePathValue.K();
+      return this.remotePathValue.GetText();
   }
   
   public void SetRemotePath(string value)
   {
-      this.remotePathValue.S(value);
+      this.remotePathValue.Set(value);
   }
   
   /// <summary>
@@ -328,12 +328,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetUploadName()
   {
-      return this.uploadNameValue.K();
+      return this.uploadNameValue.GetText();
   }
   
   public void SetUploadName(string value)
   {
-      this.uploadNameValue.S(value);
+      this.uploadNameValue.Set(value);
   }
   
   public virtual ObjectList2 GetResources()
@@ -343,22 +343,22 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   
   public string GetContentType()
   {
-      return contentTypeValue.K();
+      return contentTypeValue.GetText();
   }
   
   public void SetContentType(string value)
   {
-      contentTypeValue.S(value);
+      contentTypeValue.Set(value);
   }
   
   public string GetContentLanguage()
   {
-      return contentLanguageValue.K();
+      return contentLanguageValue.GetText();
   }
   
   public void SetContentLanguage(string value)
   {
-      contentLanguageValue.S(value);
+      contentLanguageValue.Set(value);
   }
   
   public OAuthConfig GetAuthResult()
@@ -409,7 +409,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       if (base.W(path) == 0) return;
       TextBuffer2 normalized = new TextBuffer2();
-      normalized.S(path);
+      normalized.Set(path);
       normalized.x();
       // Double backslashes are replaced before single ones, so a doubled separator becomes one '/'
       // rather than two.
@@ -417,20 +417,20 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       normalized.r("\\", "/");
       // Only the first path segment opens with ':'. Later calls on the same url only join with
       // '/'.
-      if (!url.eJ(":"))
+      if (!url.Contains(":"))
       {
-          url.r(':');
+          url.Append(':');
       }
       // Exactly one '/' separates url and path, whether either side already has one or not.
-      if (url.ee("/") && normalized.eQ("/"))
+      if (url.EndsWith("/") && normalized.eQ("/"))
       {
           normalized.C(1);
       }
-      else if (!url.ee("/") && !normalized.eQ("/"))
+      else if (!url.EndsWith("/") && !normalized.eQ("/"))
       {
-          url.r('/');
+          url.Append('/');
       }
-      url.eO(normalized.K());
+      url.eO(normalized.GetText());
   }
   
   /// <summary>
@@ -439,36 +439,36 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private void AppendDriveRoot(TextBuffer2 url)
   {
-      if (driveFolderValue.W() > 0)
+      if (driveFolderValue.Length() > 0)
       {
-          url.S("/drives/");
-          url.eO(driveFolderValue.K());
+          url.Set("/drives/");
+          url.eO(driveFolderValue.GetText());
       }
-      else if (groupIdValue.W() > 0)
+      else if (groupIdValue.Length() > 0)
       {
-          url.S("/groups/");
-          url.eO(groupIdValue.K());
-          url.v("/drive");
+          url.Set("/groups/");
+          url.eO(groupIdValue.GetText());
+          url.Append("/drive");
       }
-      else if (siteIdValue.W() > 0)
+      else if (siteIdValue.Length() > 0)
       {
-          url.S("/sites/");
-          url.eO(siteIdValue.K());
-          url.v("/drive");
+          url.Set("/sites/");
+          url.eO(siteIdValue.GetText());
+          url.Append("/drive");
       }
-      else if (userIdValue.W() > 0)
+      else if (userIdValue.Length() > 0)
       {
-          url.I("/users/%s/drive", new object[] { userIdValue.K() });
+          url.I("/users/%s/drive", new object[] { userIdValue.GetText() });
       }
       else
       {
-          url.S("/me/drive");
+          url.Set("/me/drive");
       }
   }
   
   private void AppendItemPath(string action, string extraPath, TextBuffer2 url)
   {
-      BuildItemPath(action, GetRemoteId(), GetRemotePath(), itemNameValue.K(), extraPath, url);
+      BuildItemPath(action, GetRemoteId(), GetRemotePath(), itemNameValue.GetText(), extraPath, url);
   }
   
   private void AppendItemPathWithRoot(string action, string itemId, string path, TextBuffer2 url)
@@ -485,42 +485,42 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       AppendDriveRoot(url);
       if (base.W(itemId) > 0)
       {
-          url.v("/items/");
+          url.Append("/items/");
           url.eO(itemId);
           AppendDriveUrl(itemSubPath, url);
       }
       else if (base.W(path) > 0)
       {
-          url.v("/root");
+          url.Append("/root");
           AppendDriveUrl(path, url);
       }
-      else if (specialFolderValue.W() > 0)
+      else if (specialFolderValue.Length() > 0)
       {
-          url.M("/special/%s", new object[] { specialFolderValue.K() });
+          url.AppendFormat("/special/%s", new object[] { specialFolderValue.GetText() });
           AppendDriveUrl(path, url);
       }
       else
       {
-          url.v("/root");
+          url.Append("/root");
       }
       AppendDriveUrl(extraPath, url);
       if (base.W(action) > 0)
       {
           // A path address must be closed with ':' before an action. For example
           // "/me/drive/root:/a.txt" plus "content" gives "/me/drive/root:/a.txt:/content".
-          if (url.eJ(":"))
+          if (url.Contains(":"))
           {
-              if (url.ee("/"))
+              if (url.EndsWith("/"))
               {
-                  url.n(0, url.W() - 1);
+                  url.n(0, url.Length() - 1);
               }
-              url.r(':');
+              url.Append(':');
           }
-          if (!url.ee("/"))
+          if (!url.EndsWith("/"))
           {
-              url.r('/');
+              url.Append('/');
           }
-          url.v(action);
+          url.Append(action);
       }
   }
   
@@ -569,9 +569,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       TextBuffer2 range = new TextBuffer2();
       JsonDocument.C("/json/expirationDateTime");
-      expirationValue.S(JsonDocument.Y());
+      expirationValue.Set(JsonDocument.Y());
       JsonDocument.C("/json/nextExpectedRanges/[1]");
-      range.S(JsonDocument.Y());
+      range.Set(JsonDocument.Y());
       int dash = range.eM('-');
       // The dash must follow at least one digit. A missing dash, or a range starting with '-',
       // fails with 600.
@@ -587,7 +587,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       // Rename takes precedence over Overwrite. With neither set, the upload fails on a name
       // conflict.
-      conflictBehavior.S(renameOnConflict ? "rename" : Overwrite ? "replace" : "fail");
+      conflictBehavior.Set(renameOnConflict ? "rename" : Overwrite ? "replace" : "fail");
   }
   
   /// <summary>
@@ -596,7 +596,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private void ValidateResourceSelected()
   {
-      if (remoteIdValue.W() == 0 && remotePathValue.W() == 0) throw new ApiException(604, "A resource must be selected using RemoteId or RemotePath before attempting this operation.");
+      if (remoteIdValue.Length() == 0 && remotePathValue.Length() == 0) throw new ApiException(604, "A resource must be selected using RemoteId or RemotePath before attempting this operation.");
   }
   
   /// <summary>
@@ -606,14 +606,14 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void SetContentRange(long first, long last, long total)
   {
       TextBuffer2 header = new TextBuffer2();
-      header.v("Content-Range: bytes ");
-      header.J(first);
-      header.r('-');
-      header.J(last);
-      header.r('/');
-      header.J(total);
-      header.v("\r\n");
-      SetOtherHeaders(header.K());
+      header.Append("Content-Range: bytes ");
+      header.Append(first);
+      header.Append('-');
+      header.Append(last);
+      header.Append('/');
+      header.Append(total);
+      header.Append("\r\n");
+      SetOtherHeaders(header.GetText());
   }
   
   /// <summary>
@@ -627,10 +627,10 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       // the caller already placed in url.
       if (!omitApiVersion)
       {
-          url.S(baseUrlValue.K());
-          url.v("/v1.0");
+          url.Set(baseUrlValue.GetText());
+          url.Append("/v1.0");
       }
-      url.v(path);
+      url.Append(path);
       url.I();
       if (skipQueryParams) return;
       for (int i = 0; i < customQueryOptions.Count; i++)
@@ -648,17 +648,17 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           TextBuffer2 value = new TextBuffer2();
           for (int index = 0; index < pairs.U(); index++)
           {
-              name.S(pairs.U(index));
+              name.Set(pairs.U(index));
               int separator = name.eM('=');
               // A pair with no '=' or with '=' as its last character gets an empty value. A pair
               // that starts with '=' and has a value after it is dropped.
-              if (separator < 0 || !(separator < name.W() - 1))
+              if (separator < 0 || !(separator < name.Length() - 1))
               {
-                  value.D();
+                  value.Clear();
               }
               else if (separator > 0)
               {
-                  value.S(name.ek(separator + 1));
+                  value.Set(name.ek(separator + 1));
                   name.n(0, separator);
               }
               else
@@ -669,20 +669,20 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
               {
                   name.T();
                   value.T();
-                  if (StringUtil2.VP(value.r()))
+                  if (StringUtil2.VP(value.GetText()))
                   {
-                      value.b(value.r());
+                      value.b(value.GetText());
                   }
               }
-              AddHeader(name.K(), value.K());
+              AddHeader(name.GetText(), value.GetText());
           }
       }
       for (int i = 0; i < AdditionalHeaders.Count; i++)
       {
           QueryParam param = (QueryParam)AdditionalHeaders[i];
-          url.r(i > 0 ? '&' : '?');
+          url.Append(i > 0 ? '&' : '?');
           url.eO(param.x());
-          url.r('=');
+          url.Append('=');
           url.eO(param.I());
       }
   }

@@ -55,10 +55,10 @@ namespace CloudStorage {
             range = new TextBuffer2();
             TextBuffer2 status;
             status = new TextBuffer2();
-            status.S(te());
+            status.Set(te());
             if (status.ed("308") > 0) {
-                range.S(cW("Range"));
-                if (range.W() > 0) {
+                range.Set(cW("Range"));
+                if (range.Length() > 0) {
                     int dash = range.ed("-");
                     if (dash > 0) {
                         range.C(dash + 1);
@@ -96,118 +96,118 @@ namespace CloudStorage {
             TextBuffer2 format;
             format = new TextBuffer2();
             if (mimeType.Z("application/vnd.google-apps.document")) {
-                format.S(docsExportFormat.K());
+                format.Set(docsExportFormat.GetText());
                 if (format.eM('.') == 0) {
                     format.C(1);
                 }
                 int comma = format.eM(',');
                 if (comma != -1) {
-                    mimeType.S(format.ek(comma + 1));
+                    mimeType.Set(format.ek(comma + 1));
                     format.n(0, comma);
                 } else {
-                    if (p(format.K(), "docx") == 0) {
-                        mimeType.S("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
-                    } else if (p(format.K(), "epub") == 0) {
-                        mimeType.S("application/epub+zip");
-                    } else if (p(format.K(), "htm") == 0 || p(format.K(), "html") == 0) {
-                        mimeType.S("text/html");
-                    } else if (p(format.K(), "odt") == 0) {
-                        mimeType.S("application/vnd.oasis.opendocument.text");
-                    } else if (p(format.K(), "pdf") == 0) {
-                        mimeType.S("application/pdf");
-                    } else if (p(format.K(), "rtf") == 0) {
-                        mimeType.S("application/rtf");
-                    } else if (p(format.K(), "txt") == 0) {
-                        mimeType.S("text/plain");
-                    } else if (p(format.K(), "zip") == 0) {
-                        mimeType.S("application/zip");
+                    if (p(format.GetText(), "docx") == 0) {
+                        mimeType.Set("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
+                    } else if (p(format.GetText(), "epub") == 0) {
+                        mimeType.Set("application/epub+zip");
+                    } else if (p(format.GetText(), "htm") == 0 || p(format.GetText(), "html") == 0) {
+                        mimeType.Set("text/html");
+                    } else if (p(format.GetText(), "odt") == 0) {
+                        mimeType.Set("application/vnd.oasis.opendocument.text");
+                    } else if (p(format.GetText(), "pdf") == 0) {
+                        mimeType.Set("application/pdf");
+                    } else if (p(format.GetText(), "rtf") == 0) {
+                        mimeType.Set("application/rtf");
+                    } else if (p(format.GetText(), "txt") == 0) {
+                        mimeType.Set("text/plain");
+                    } else if (p(format.GetText(), "zip") == 0) {
+                        mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for DocsExportFormat setting.");
                     }
                 }
             } else if (mimeType.Z("application/vnd.google-apps.drawing")) {
-                format.S(drawingsExportFormat.K());
+                format.Set(drawingsExportFormat.GetText());
                 if (format.eM('.') == 0) {
                     format.C(1);
                 }
                 int comma = format.eM(',');
                 if (comma != -1) {
-                    mimeType.S(format.ek(comma + 1));
+                    mimeType.Set(format.ek(comma + 1));
                     format.n(0, comma);
                 } else {
-                    if (p(format.K(), "jpg") == 0 || p(format.K(), "jpeg") == 0) {
-                        mimeType.S("image/jpeg");
-                    } else if (p(format.K(), "pdf") == 0) {
-                        mimeType.S("application/pdf");
-                    } else if (p(format.K(), "png") == 0) {
-                        mimeType.S("image/png");
-                    } else if (p(format.K(), "svg") == 0) {
-                        mimeType.S("");
+                    if (p(format.GetText(), "jpg") == 0 || p(format.GetText(), "jpeg") == 0) {
+                        mimeType.Set("image/jpeg");
+                    } else if (p(format.GetText(), "pdf") == 0) {
+                        mimeType.Set("application/pdf");
+                    } else if (p(format.GetText(), "png") == 0) {
+                        mimeType.Set("image/png");
+                    } else if (p(format.GetText(), "svg") == 0) {
+                        mimeType.Set("");
                     } else {
                         throw new ApiException(202, "Invalid value set for DrawingsExportFormat setting.");
                     }
                 }
             } else if (mimeType.Z("application/vnd.google-apps.form")) {
-                mimeType.S("application/zip");
-                format.S("zip");
+                mimeType.Set("application/zip");
+                format.Set("zip");
             } else if (mimeType.Z("application/vnd.google-apps.script")) {
-                mimeType.S("application/vnd.google-apps.script+json");
-                format.S("json");
+                mimeType.Set("application/vnd.google-apps.script+json");
+                format.Set("json");
             } else if (mimeType.Z("application/vnd.google-apps.spreadsheet")) {
-                format.S(sheetsExportFormat.K());
+                format.Set(sheetsExportFormat.GetText());
                 if (format.eM('.') == 0) {
                     format.C(1);
                 }
                 int comma = format.eM(',');
                 if (comma != -1) {
-                    mimeType.S(format.ek(comma + 1));
+                    mimeType.Set(format.ek(comma + 1));
                     format.n(0, comma);
                 } else {
-                    if (p(format.K(), "csv") == 0) {
-                        mimeType.S("text/csv");
-                    } else if (p(format.K(), "ods") == 0) {
-                        mimeType.S("application/vnd.oasis.opendocument.spreadsheet");
-                    } else if (p(format.K(), "pdf") == 0) {
-                        mimeType.S("application/pdf");
-                    } else if (p(format.K(), "tsv") == 0) {
-                        mimeType.S("text/tab-separated-values");
-                    } else if (p(format.K(), "xlsx") == 0) {
-                        mimeType.S("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet");
-                    } else if (p(format.K(), "zip") == 0) {
-                        mimeType.S("application/zip");
+                    if (p(format.GetText(), "csv") == 0) {
+                        mimeType.Set("text/csv");
+                    } else if (p(format.GetText(), "ods") == 0) {
+                        mimeType.Set("application/vnd.oasis.opendocument.spreadsheet");
+                    } else if (p(format.GetText(), "pdf") == 0) {
+                        mimeType.Set("application/pdf");
+                    } else if (p(format.GetText(), "tsv") == 0) {
+                        mimeType.Set("text/tab-separated-values");
+                    } else if (p(format.GetText(), "xlsx") == 0) {
+                        mimeType.Set("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet");
+                    } else if (p(format.GetText(), "zip") == 0) {
+                        mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for SheetsExportFormat setting.");
                     }
                 }
             } else if (mimeType.Z("application/vnd.google-apps.presentation")) {
-                format.S(presentationExtension.K());
+                format.Set(presentationExtension.GetText());
                 if (format.eM('.') == 0) {
                     format.C(1);
                 }
                 int comma = format.eM(',');
                 if (comma != -1) {
-                    mimeType.S(format.ek(comma + 1));
+                    mimeType.Set(format.ek(comma + 1));
                     format.n(0, comma);
                 } else {
-                    if (p(format.K(), "odp") == 0) {
-                        mimeType.S("application/vnd.oasis.opendocument.presentation");
-                    } else if (p(format.K(), "pdf") == 0) {
-                        mimeType.S("application/pdf");
-                    } else if (p(format.K(), "pptx") == 0) {
-                        mimeType.S("application/vnd.openxmlformats-officedocument.presentationml.presentation");
-                    } else if (p(format.K(), "txt") == 0) {
-                        mimeType.S("text/plain");
+                    if (p(format.GetText(), "odp") == 0) {
+                        mimeType.Set("application/vnd.oasis.opendocument.presentation");
+                    } else if (p(format.GetText(), "pdf") == 0) {
+                        mimeType.Set("application/pdf");
+                    } else if (p(format.GetText(), "pptx") == 0) {
+                        mimeType.Set("application/vnd.openxmlformats-officedocument.presentationml.presentation");
+                    } else if (p(format.GetText(), "txt") == 0) {
+                        mimeType.Set("text/plain");
                     } else {
                         throw new ApiException(202, "Invalid value set for SlidesExportFormat setting.");
                     }
                 }
             } else {
-                mimeType.D();
-                extension.D();
+                mimeType.Clear();
+                extension.Clear();
             }
-            if (format.W() > 0) {
-                extension.S(".");
-                extension.v(format.K());
+            if (format.Length() > 0) {
+                extension.Set(".");
+                extension.Append(format.GetText());
             }
         }
         protected internal override System.Threading.Tasks.Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
@@ -224,16 +224,16 @@ namespace CloudStorage {
         private void WriteContentRangeHeader(long contentLength, long rangeStart, long rangeEnd, long totalLength) {
             TextBuffer2 header;
             header = new TextBuffer2();
-            header.S("Content-Length: ");
-            header.J(contentLength);
-            header.v("\r\nContent-Range: bytes ");
-            header.J(rangeStart);
-            header.r('-');
-            header.J(rangeEnd);
-            header.r('/');
-            header.J(totalLength);
-            header.v("\r\n");
-            base.SetOtherHeaders(header.K());
+            header.Set("Content-Length: ");
+            header.Append(contentLength);
+            header.Append("\r\nContent-Range: bytes ");
+            header.Append(rangeStart);
+            header.Append('-');
+            header.Append(rangeEnd);
+            header.Append('/');
+            header.Append(totalLength);
+            header.Append("\r\n");
+            base.SetOtherHeaders(header.GetText());
         }
         private void MergeQueryParameters() {
             TextBuffer2 query;
@@ -244,20 +244,20 @@ namespace CloudStorage {
             while (!(index < 0)) {
                 param = (QueryParam)icp[index];
                 if (((CharsetHolder)this).C(param.x(), "q") == 0) {
-                    if (query.W() > 0) {
-                        query.v(" and ");
+                    if (query.Length() > 0) {
+                        query.Append(" and ");
                     }
-                    query.r('(');
-                    query.v(param.I());
-                    query.r(')');
+                    query.Append('(');
+                    query.Append(param.I());
+                    query.Append(')');
                     icp.a(index);
                 }
                 index--;
             }
             queryIndex = -1;
-            if (query.W() > 0) {
+            if (query.Length() > 0) {
                 queryIndex = icp.Count;
-                SetQueryParameter("q", query.K());
+                SetQueryParameter("q", query.GetText());
             }
             int extraIndex = 0;
             while (extraIndex < queryParameters.Count) {
@@ -268,12 +268,12 @@ namespace CloudStorage {
                         QueryParam existing = (QueryParam)icp[queryIndex];
                         TextBuffer2 combined;
                         combined = new TextBuffer2();
-                        combined.r('(');
-                        combined.v(existing.I());
-                        combined.v(") and (");
-                        combined.v(extra.I());
-                        combined.r(')');
-                        existing.e(combined.K());
+                        combined.Append('(');
+                        combined.Append(existing.I());
+                        combined.Append(") and (");
+                        combined.Append(extra.I());
+                        combined.Append(')');
+                        existing.e(combined.GetText());
                     }
                 } else {
                     if (isQuery) {
@@ -286,14 +286,14 @@ namespace CloudStorage {
         }
         private void AppendPathAndQuery(string path, TextBuffer2 url) {
             if (!isCancelled) {
-                url.S(baseUrl.K());
-                if (url.ee("/")) {
-                    url.n(0, url.W() - 1);
+                url.Set(baseUrl.GetText());
+                if (url.EndsWith("/")) {
+                    url.n(0, url.Length() - 1);
                 }
             } else {
-                url.D();
+                url.Clear();
             }
-            url.v(path);
+            url.Append(path);
             url.I();
             MergeQueryParameters();
             int questionMark = url.eM('?');
@@ -307,25 +307,25 @@ namespace CloudStorage {
                 TextBuffer2 value;
                 value = new TextBuffer2();
                 for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                    pair.S(pairs.U(pairIndex));
+                    pair.Set(pairs.U(pairIndex));
                     int equals = pair.eM('=');
-                    if (equals < 0 || !(equals < pair.W() - 1)) {
-                        value.D();
+                    if (equals < 0 || !(equals < pair.Length() - 1)) {
+                        value.Clear();
                     } else if (equals > 0) {
-                        value.S(pair.ek(equals + 1));
+                        value.Set(pair.ek(equals + 1));
                         pair.n(0, equals);
                     } else {
                         continue;
                     }
-                    SetQueryParameter(pair.K(), value.K());
+                    SetQueryParameter(pair.GetText(), value.GetText());
                 }
             }
             int paramIndex = 0;
             while (paramIndex < icp.Count) {
                 QueryParam param = (QueryParam)icp[paramIndex];
-                url.r(paramIndex > 0 ? '&' : '?');
+                url.Append(paramIndex > 0 ? '&' : '?');
                 url.eO(param.x());
-                url.r('=');
+                url.Append('=');
                 url.eO(param.I());
                 paramIndex++;
             }
@@ -468,23 +468,23 @@ namespace CloudStorage {
                 CommandRequest request = Request;
                 result = "";
                 if (request.H("ClientCreatedTime")) {
-                    if (request.a()) result = client.createdTimeFormat.K(); else client.createdTimeFormat.S(request.U());
+                    if (request.a()) result = client.createdTimeFormat.GetText(); else client.createdTimeFormat.Set(request.U());
                     return true;
                 }
                 if (request.H("ClientModifiedTime")) {
-                    if (request.a()) result = client.modifiedTimeFormat.K(); else client.modifiedTimeFormat.S(request.U());
+                    if (request.a()) result = client.modifiedTimeFormat.GetText(); else client.modifiedTimeFormat.Set(request.U());
                     return true;
                 }
                 if (request.H("DocsExportFormat")) {
-                    if (request.a()) result = client.docsExportFormat.K(); else client.docsExportFormat.S(request.U());
+                    if (request.a()) result = client.docsExportFormat.GetText(); else client.docsExportFormat.Set(request.U());
                     return true;
                 }
                 if (request.H("DrawingsExportFormat")) {
-                    if (request.a()) result = client.drawingsExportFormat.K(); else client.drawingsExportFormat.S(request.U());
+                    if (request.a()) result = client.drawingsExportFormat.GetText(); else client.drawingsExportFormat.Set(request.U());
                     return true;
                 }
                 if (request.H("HostName")) {
-                    if (request.a()) result = client.baseUrl.K(); else client.baseUrl.S(request.U());
+                    if (request.a()) result = client.baseUrl.GetText(); else client.baseUrl.Set(request.U());
                     return true;
                 }
                 if (request.H("IconLink") && request.a()) {
@@ -526,7 +526,7 @@ namespace CloudStorage {
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     TextBuffer2 name = new TextBuffer2();
                     client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
-                    result = name.K();
+                    result = name.GetText();
                     return true;
                 }
                 if (request.H("ResourceKey") && request.a()) {
@@ -544,11 +544,11 @@ namespace CloudStorage {
                     return true;
                 }
                 if (request.H("SheetsExportFormat")) {
-                    if (request.a()) result = client.sheetsExportFormat.K(); else client.sheetsExportFormat.S(request.U());
+                    if (request.a()) result = client.sheetsExportFormat.GetText(); else client.sheetsExportFormat.Set(request.U());
                     return true;
                 }
                 if (request.H("SlidesExportFormat")) {
-                    if (request.a()) result = client.presentationExtension.K(); else client.presentationExtension.S(request.U());
+                    if (request.a()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.U());
                     return true;
                 }
                 if (request.H("TransferOwnership")) {
@@ -563,18 +563,18 @@ namespace CloudStorage {
                     if (request.a()) {
                         result = client.defaultFieldsMode.Z("*") ? "True" : "False";
                     } else if (request.T()) {
-                        client.defaultFieldsMode.S("*");
+                        client.defaultFieldsMode.Set("*");
                     } else {
-                        client.defaultFieldsMode.S("default");
+                        client.defaultFieldsMode.Set("default");
                     }
                     return true;
                 }
                 if (request.H("RequestedFields")) {
-                    if (request.a()) result = client.defaultFieldsMode.K(); else client.defaultFieldsMode.S(request.U());
+                    if (request.a()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.U());
                     return true;
                 }
                 if (request.H("RevisionId")) {
-                    if (request.a()) result = client.revisionFilter.K(); else client.revisionFilter.S(request.U());
+                    if (request.a()) result = client.revisionFilter.GetText(); else client.revisionFilter.Set(request.U());
                     return true;
                 }
                 return false;

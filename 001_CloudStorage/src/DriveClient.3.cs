@@ -10,7 +10,7 @@ namespace CloudStorage
 		{
 			// With no stored page token from either source, one is obtained first so the changes
 			// request always carries a pageToken.
-			if ((ecx.W() == 0) && (edj.W() == 0))
+			if ((ecx.Length() == 0) && (edj.Length() == 0))
 			{
 				await ja();
 			}
@@ -20,14 +20,14 @@ namespace CloudStorage
 			}
 
 			// The token checked first wins; the second is used only when the first is empty.
-			SetQueryParameter("pageToken", (ecx.W() > 0) ? ecx.K() : edj.K());
+			SetQueryParameter("pageToken", (ecx.Length() > 0) ? ecx.GetText() : edj.GetText());
 			SetQueryParameter("supportsAllDrives", "true");
 			if (edd)
 			{
 				// Items from shared drives are requested only when edd is set, and the call is
 				// then scoped to one drive id.
 				SetQueryParameter("includeItemsFromAllDrives", "true");
-				jM("driveId", w.K());
+				jM("driveId", w.GetText());
 			}
 			// pageSize is sent only when edh is not -1, so -1 leaves the page size to the service.
 			r((edh != -1), "pageSize", edh);
@@ -36,7 +36,7 @@ namespace CloudStorage
 
 			// The stored list is kept only when iby is set and a token from ecx exists, so pages
 			// can accumulate; otherwise each call starts from an empty list.
-			if ((!iby) || (ecx.W() == 0))
+			if ((!iby) || (ecx.Length() == 0))
 			{
 				ecr.Clear();
 			}
@@ -101,7 +101,7 @@ namespace CloudStorage
 		{
 			StringList2 folderIdList = new StringList2();
 			// A non-empty revisionFilter switches every requested file to the short field list.
-			bool useMinimalFields = revisionFilter.W() > 0;
+			bool useMinimalFields = revisionFilter.Length() > 0;
 			AddFieldsQuery(resourceIds, ",", folderIdList);
 
 			try
@@ -115,13 +115,13 @@ namespace CloudStorage
 					TextBuffer2 fieldsBuilder = new TextBuffer2();
 					if (edt.Z("default"))
 					{
-						fieldsBuilder.S(useMinimalFields ? "id,mimeType,modifiedTime,originalFilename,md5Checksum,size" : "copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink");
+						fieldsBuilder.Set(useMinimalFields ? "id,mimeType,modifiedTime,originalFilename,md5Checksum,size" : "copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink");
 					}
 					else
 					{
-						fieldsBuilder.S(edt.K());
+						fieldsBuilder.Set(edt.GetText());
 					}
-					await FetchFileMetadata(folderIdList.U(folderIndex), fieldsBuilder.K(), currentFile);
+					await FetchFileMetadata(folderIdList.U(folderIndex), fieldsBuilder.GetText(), currentFile);
 					files.Add(currentFile);
 				}
 
@@ -153,13 +153,13 @@ namespace CloudStorage
 			RequireResourceId(driveId, "Must specify a shared drive Id when calling this method.", true);
 			TextBuffer2 requestUrl = new TextBuffer2();
 			ChunkStatus sharedDrive = new ChunkStatus();
-			requestUrl.S("/drive/v3/drives");
-			requestUrl.r('/');
+			requestUrl.Set("/drive/v3/drives");
+			requestUrl.Append('/');
 			requestUrl.eO(driveId);
 			mE("capabilities,createdTime,hidden,id,name,restrictions");
 			v(eds, "useDomainAdminAccess", "true");
 
-			await SendRequest(requestUrl.K(), 1, "");
+			await SendRequest(requestUrl.GetText(), 1, "");
 			await oS("/json", sharedDrive);
 
 			ecv.Clear();
@@ -174,16 +174,16 @@ namespace CloudStorage
 			RequireResourceId(permissionId, "Must specify a permission Id when calling this method.", true);
 			TextBuffer2 requestUrl = new TextBuffer2();
 			UploadWindow permission = new UploadWindow();
-			requestUrl.S("/drive/v3/files");
-			requestUrl.r('/');
+			requestUrl.Set("/drive/v3/files");
+			requestUrl.Append('/');
 			requestUrl.eO(fileId);
-			requestUrl.v("/permissions/");
+			requestUrl.Append("/permissions/");
 			requestUrl.eO(permissionId);
 			SetQueryParameter("supportsAllDrives", "true");
 			mE("allowFileDiscovery,domain,emailAddress,id,role,type");
 			v(eds, "useDomainAdminAccess", "true");
 
-			await SendRequest(requestUrl.K(), 1, "");
+			await SendRequest(requestUrl.GetText(), 1, "");
 			await p("/json", permission);
 
 			ecs.Clear();
@@ -226,13 +226,13 @@ namespace CloudStorage
 			{
 				if (G > 0)
 				{
-					A.v(" or ");
+					A.Append(" or ");
 				}
-				A.r('\'');
-				A.v(Q.U(G));
-				A.v("' in parents");
+				A.Append('\'');
+				A.Append(Q.U(G));
+				A.Append("' in parents");
 			}
-			U(icp, "q", A.K(), true);
+			U(icp, "q", A.GetText(), true);
 
 			await mC(true);
 		}
@@ -242,25 +242,25 @@ namespace CloudStorage
 			TextBuffer2 path;
 			int savedChunkSize;
 
-			RequireName(edo.K(), "ResumeURL must be set before calling this method.");
+			RequireName(edo.GetText(), "ResumeURL must be set before calling this method.");
 
 			// The chunk size and request path are saved because the status probe overwrites both;
 			// the finally block restores them.
 			savedChunkSize = tX();
 			path = new TextBuffer2();
 			TextBuffer2 entityPart = new TextBuffer2();
-			path.S(base.GetOtherHeaders());
-			entityPart.v("Content-Length: 0\r\n");
-			entityPart.v("Content-Range: bytes */*\r\n");
+			path.Set(base.GetOtherHeaders());
+			entityPart.Append("Content-Length: 0\r\n");
+			entityPart.Append("Content-Range: bytes */*\r\n");
 			iS(0);
-			base.SetOtherHeaders(entityPart.K());
+			base.SetOtherHeaders(entityPart.GetText());
 
 			try
 			{
 				try
 				{
 					eea = true;
-					await SendRequest(edo.K(), 5, "");
+					await SendRequest(edo.GetText(), 5, "");
 				}
 				catch (ApiException)
 				{
@@ -275,7 +275,7 @@ namespace CloudStorage
 			finally
 			{
 				iS(savedChunkSize);
-				base.SetOtherHeaders(path.K());
+				base.SetOtherHeaders(path.GetText());
 				eea = false;
 			}
 		}
@@ -287,13 +287,13 @@ namespace CloudStorage
 				changesServiceURL = new TextBuffer2();
 			}
 
-			changesServiceURL.S("/drive/v3/changes");
-			changesServiceURL.v("/startPageToken");
+			changesServiceURL.Set("/drive/v3/changes");
+			changesServiceURL.Append("/startPageToken");
 
 			SetQueryParameter("supportsAllDrives", "true");
-			jM("driveId", w.K());
+			jM("driveId", w.GetText());
 
-			await SendRequest(changesServiceURL.K(), 1, "");
+			await SendRequest(changesServiceURL.GetText(), 1, "");
 
 			// Unlike the list call, the token is read without checking it is present.
 			base.v("/json/startPageToken");

@@ -125,8 +125,8 @@ namespace CloudStorage{
 					if (!resuming)
 					{
 						Query = new TextBuffer2();
-						Query.S("/json/revisions");
-						((ClientBase)Owner).v(Query.K());
+						Query.Set("/json/revisions");
+						((ClientBase)Owner).v(Query.GetText());
 						// The count is read once, so items appended later are not visited; a count
 						// of zero stores nothing and raises no event.
 						RevisionCount = ((ClientBase)Owner).C();
@@ -145,13 +145,13 @@ namespace CloudStorage{
 						else
 						{
 							Record = new UploadRequest();
-							Query.S("/json/revisions");
-							Query.v("/[");
+							Query.Set("/json/revisions");
+							Query.Append("/[");
 							// Item positions in the path are 1-based: Index 0 asks for element
 							// [1], and Index 2 asks for element [3].
-							Query.M(Index + 1);
-							Query.r(']');
-							awaiter = Owner.UpdateItemAsync(Query.K(), Record).GetAwaiter();
+							Query.AppendInt(Index + 1);
+							Query.Append(']');
+							awaiter = Owner.UpdateItemAsync(Query.GetText(), Record).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								State = 0;
@@ -306,8 +306,8 @@ namespace CloudStorage{
 					if (!resuming)
 					{
 						Query = new TextBuffer2();
-						Query.S("/json/files");
-						((ClientBase)Owner).v(Query.K());
+						Query.Set("/json/files");
+						((ClientBase)Owner).v(Query.GetText());
 						FileCount = ((ClientBase)Owner).C();
 						Index = 0;
 					}
@@ -324,11 +324,11 @@ namespace CloudStorage{
 						else
 						{
 							Record = new UploadRequest();
-							Query.S("/json/files");
-							Query.v("/[");
-							Query.M(Index + 1);
-							Query.r(']');
-							awaiter = Owner.RetrieveItemAsync(Query.K(), Record).GetAwaiter();
+							Query.Set("/json/files");
+							Query.Append("/[");
+							Query.AppendInt(Index + 1);
+							Query.Append(']');
+							awaiter = Owner.RetrieveItemAsync(Query.GetText(), Record).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								State = 0;

@@ -51,17 +51,17 @@ namespace CloudStorage {
 		    }
 		    if (await t(path, "/parents")) {
 		      TextBuffer2 parentsPath = new TextBuffer2();
-		      parentsPath.S(path);
-		      parentsPath.v("/parents");
+		      parentsPath.Set(path);
+		      parentsPath.Append("/parents");
 		      StringList2 parents = new StringList2();
 		      int parentCount = C();
 		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
 		      for (int m = 1; !(m > parentCount); m++) {
-		        X(parentsPath.K(), m);
+		        X(parentsPath.GetText(), m);
 		        parents.b(I());
 		      }
 		      I(parents, ",", parentsPath);
-		      record.SetNote(parentsPath.K());
+		      record.SetNote(parentsPath.GetText());
 		    }
 		    if (await t(path, "/driveId")) {
 		      record.SetExtra(I());
@@ -88,19 +88,19 @@ namespace CloudStorage {
 
 		  async Task LoadSharedDrivesAsync() {
 		    TextBuffer2 drivePath = new TextBuffer2();
-		    drivePath.S("/json/drives");
-		    v(drivePath.K());
+		    drivePath.Set("/json/drives");
+		    v(drivePath.GetText());
 		    int driveCount = C();
 		    for (int index = 0; index < driveCount; index++) {
 		      var drive = new ChunkStatus();
 		      // The path is rebuilt from "/json/drives" on every pass because one buffer serves
 		      // all drives.
-		      drivePath.S("/json/drives");
-		      drivePath.v("/[");
+		      drivePath.Set("/json/drives");
+		      drivePath.Append("/[");
 		      // index + 1 goes between the brackets, so the first drive is addressed as "[1]".
-		      drivePath.M(index + 1);
-		      drivePath.r(']');
-		      await AddPermissionAsync(drivePath.K(), drive);
+		      drivePath.AppendInt(index + 1);
+		      drivePath.Append(']');
+		      await AddPermissionAsync(drivePath.GetText(), drive);
 		      // Each drive is stored before its event fires.
 		      ecv.Add(drive);
 		      FireSharedDriveList(drive.GetSubject(), drive.GetSummary(), drive.GetTitle(), drive.IsValid(), drive.GetIndex(), drive.GetTotal());

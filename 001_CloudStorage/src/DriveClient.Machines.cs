@@ -210,8 +210,8 @@ namespace CloudStorage {
 				// The revision is the one the RevisionId setting names (userAgent, as in SaveResourceAsync).
 				DriveClient c = eer;
 				c.RequireResourceId(eeq, "Must specify a file Id when calling this method.", true);
-				c.RequireName(c.userAgent.K(), "RevisionId must be set before calling this method.");
-				await c.SendCommandAsync("/drive/v3/files/" + Uri.EscapeDataString(eeq) + "/revisions/" + Uri.EscapeDataString(c.userAgent.K()), 6, "");
+				c.RequireName(c.userAgent.GetText(), "RevisionId must be set before calling this method.");
+				await c.SendCommandAsync("/drive/v3/files/" + Uri.EscapeDataString(eeq) + "/revisions/" + Uri.EscapeDataString(c.userAgent.GetText()), 6, "");
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {
@@ -1110,7 +1110,7 @@ namespace CloudStorage {
 				c.SetQueryParameter("supportsAllDrives", "true");
 				c.jM("q", Key);
 				c.SetQueryParameterIf(MaxResults > 0, "pageSize", MaxResults);
-				if (StartIndex > 0) c.jM("pageToken", c.pageToken.K());
+				if (StartIndex > 0) c.jM("pageToken", c.pageToken.GetText());
 				c.ApplyDefaultFields("files(id,name,mimeType,parents,createdTime,modifiedTime,md5Checksum,size,trashed,driveId),nextPageToken");
 				await c.SendCommandAsync("/drive/v3/files", 1, "");
 				if (StartIndex <= 0) c.selectedFieldNames.Clear();
@@ -1262,8 +1262,8 @@ namespace CloudStorage {
 				switch (Source.GetLevel()) {
 					case 1:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.K());
-						await c.i("type", type.K());
+						await c.i("role", role.GetText());
+						await c.i("type", type.GetText());
 						if (type.Z("domain")) await c.f("domain", Source.GetCaption(), 2);
 						else await c.f("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
@@ -1271,7 +1271,7 @@ namespace CloudStorage {
 						break;
 					case 2:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.K());
+						await c.i("role", role.GetText());
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path + "/" + Uri.EscapeDataString(Source.GetNotes()), 7, c.RequestJson.GetOutput());
 						break;
@@ -1326,7 +1326,7 @@ namespace CloudStorage {
 				c.ResetJsonWriter();
 				c.RequestJson.StartObject(null);
 				await c.f("name", MimeType, 2);
-				await c.f("mimeType", c.W(File.e()) > 0 ? File.e() : c.mimeType.K(), 2);
+				await c.f("mimeType", c.W(File.e()) > 0 ? File.e() : c.mimeType.GetText(), 2);
 				await c.f("description", File.GetMethod(), 2);
 				if (!Trashed && c.W(FileName) > 0) {
 					StringList2 parents = new StringList2();
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
 				c.SetQueryParameter("supportsAllDrives", "true");
 				TextBuffer2 range = new TextBuffer2();
 				c.BuildRangeHeader(range);
-				c.AddRequestHeaderIfNotEmpty("Range", range.K());
+				c.AddRequestHeaderIfNotEmpty("Range", range.GetText());
 				try {
 					c.ResumeIfNeeded(true);
 					c.BeginTransferAt(true, Size);
@@ -1434,10 +1434,10 @@ namespace CloudStorage {
 				DriveClient c = client;
 				TextBuffer2 type = new TextBuffer2();
 				TextBuffer2 extension = new TextBuffer2();
-				type.S(mimeType);
+				type.Set(mimeType);
 				c.ResolveExportMimeType(type, extension);
-				if (type.W() == 0) throw new ApiException(202, "The resource of type " + mimeType + " cannot be exported.");
-				c.SetQueryParameter("mimeType", type.K());
+				if (type.Length() == 0) throw new ApiException(202, "The resource of type " + mimeType + " cannot be exported.");
+				c.SetQueryParameter("mimeType", type.GetText());
 				await c.SetFileSizeAsync("/drive/v3/files/" + Uri.EscapeDataString(fileId) + "/export", -1L);
 			}
 
@@ -1574,21 +1574,21 @@ namespace CloudStorage {
 				// order and fields come from the settings; the files are read by FileListFetcher.
 				DriveClient c = client;
 				if (!isNextPage) {
-					if (c.searchQuery.W() > 0) c.U(c.icp, "q", c.searchQuery.K(), true);
+					if (c.searchQuery.Length() > 0) c.U(c.icp, "q", c.searchQuery.GetText(), true);
 					if (!c.includeTrashed) c.U(c.icp, "q", "trashed = false", true);
 					if (c.isFolderOnly) c.U(c.icp, "q", "mimeType = 'application/vnd.google-apps.folder'", true);
 				}
 				TextBuffer2 corpora = new TextBuffer2();
 				c.WriteResourcesMode(c.listResourcesScope, corpora);
-				c.SetQueryParameter("corpora", corpora.K());
-				if (c.listResourcesScope == 2) c.SetQueryParameter("driveId", c.driveId.K());
+				c.SetQueryParameter("corpora", corpora.GetText());
+				if (c.listResourcesScope == 2) c.SetQueryParameter("driveId", c.driveId.GetText());
 				if (c.listResourcesScope >= 2) c.SetQueryParameter("includeItemsFromAllDrives", "true");
 				c.SetQueryParameter("supportsAllDrives", "true");
 				c.SetQueryParameterIf(c.maxResults != -1, "pageSize", c.maxResults);
-				c.jM("pageToken", c.pageToken.K());
-				c.jM("orderBy", c.sortOrder.K());
+				c.jM("pageToken", c.pageToken.GetText());
+				c.jM("orderBy", c.sortOrder.GetText());
 				c.ApplyDefaultFields("files(copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink),nextPageToken");
-				bool continuing = c.pageToken.W() > 0;
+				bool continuing = c.pageToken.Length() > 0;
 				await c.SendCommandAsync("/drive/v3/files", 1, "");
 				if (!c.AccumulatePages || !continuing) c.ecu.Clear();
 				await c.SetFlagAsync(false);

@@ -44,7 +44,7 @@ namespace CloudStorage {
 		private TextBuffer2 edj { get { return startPageToken; } }
 		private TextBuffer2 w { get { return driveId; } }
 		/// <summary>Changes are asked for in one shared drive when a drive id is set.</summary>
-		private bool edd { get { return driveId.W() > 0; } }
+		private bool edd { get { return driveId.Length() > 0; } }
 		private int edh { get { return maxResults; } }
 		private bool eds { get { return useDomainAdminAccess; } }
 		private bool iby { get { return AccumulatePages; } }
@@ -89,8 +89,8 @@ namespace CloudStorage {
 		private int GetRetryLimit() { return tX(); }
 		private void SetRetryLimit(int value) { iS(value); }
 		/// <summary>The name the upload's chunks are reported under (the file's title).</summary>
-		private string GetResourceName() { return resourceName.K(); }
-		private void SetResourceName(string value) { resourceName.S(value); }
+		private string GetResourceName() { return resourceName.GetText(); }
+		private void SetResourceName(string value) { resourceName.Set(value); }
 		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
 		private void ResetParser() { r(); }
 		/// <summary>0 when an unfinished upload answered 308 with the range it holds (StartByte follows it), else 600.</summary>
@@ -101,15 +101,15 @@ namespace CloudStorage {
 		private Task<bool> HasJsonValue(string path, string suffix) { return t(path, suffix); }
 		private string GetSelectedText() { return I(); }
 		private bool ReadBoolValue() { return v(); }
-		private bool HasResponseContent() { return responseTarget.W() > 0; }
-		private void GetResponseText(TextBuffer2 output) { output.S(responseTarget.K()); }
+		private bool HasResponseContent() { return responseTarget.Length() > 0; }
+		private void GetResponseText(TextBuffer2 output) { output.Set(responseTarget.GetText()); }
 		/// <summary>The answer of a custom request goes into the JSON reader.</summary>
 		private Task FireResponse(TextBuffer2 body) { return ParseResponseAsync(body); }
 		/// <summary>The answer's body text, replacing or added to target.</summary>
 		private Task ReadResponse(TextBuffer2 target, bool append) {
 			TextBuffer2 body = new TextBuffer2();
 			ReadBodyText(body);
-			if (append) target.v(body.K()); else target.S(body.K());
+			if (append) target.Append(body.GetText()); else target.Set(body.GetText());
 			return Task.FromResult(0);
 		}
 		/// <summary>A custom request with its body (readBody: the answer is parsed as well).</summary>
@@ -122,15 +122,15 @@ namespace CloudStorage {
 		}
 
 		// Page tokens.
-		private new void g(string token) { changesPageToken.S(token); }
-		private void SendRequest(string token) { startPageToken.S(token); }
-		private void mf(string token) { drivesPageToken.S(token); }
-		private void SetDrivesPageToken(string token) { drivesPageToken.S(token); }
-		private void b(string token) { permissionsPageToken.S(token); }
-		private void SetPermissionsPageToken(string token) { permissionsPageToken.S(token); }
-		private new void p(string token) { revisionsPageToken.S(token); }
-		private void SetRevisionsPageToken(string token) { revisionsPageToken.S(token); }
-		private void Z(string token) { pageToken.S(token); }
+		private new void g(string token) { changesPageToken.Set(token); }
+		private void SendRequest(string token) { startPageToken.Set(token); }
+		private void mf(string token) { drivesPageToken.Set(token); }
+		private void SetDrivesPageToken(string token) { drivesPageToken.Set(token); }
+		private void b(string token) { permissionsPageToken.Set(token); }
+		private void SetPermissionsPageToken(string token) { permissionsPageToken.Set(token); }
+		private new void p(string token) { revisionsPageToken.Set(token); }
+		private void SetRevisionsPageToken(string token) { revisionsPageToken.Set(token); }
+		private void Z(string token) { pageToken.Set(token); }
 
 		// Steps under their second names.
 		private Task ja() { return ListRevisionsAsync(); }

@@ -151,35 +151,35 @@ namespace CloudStorage
 
 			this.selectedFieldNames.Clear();
 
-			this.accountEmail.D();
-			this.accountPassword.D();
-			this.docsExportFormat.S("docx");
-			this.drawingsExportFormat.S("png");
-			this.sheetsExportFormat.S("xlsx");
-			this.presentationExtension.S("pptx");
+			this.accountEmail.Clear();
+			this.accountPassword.Clear();
+			this.docsExportFormat.Set("docx");
+			this.drawingsExportFormat.Set("png");
+			this.sheetsExportFormat.Set("xlsx");
+			this.presentationExtension.Set("pptx");
 
-			this.baseUrl.S("https://www.googleapis.com");
-			this.clientId.D();
+			this.baseUrl.Set("https://www.googleapis.com");
+			this.clientId.Clear();
 			this.stringsList.Clear();
-			this.clientSecret.D();
+			this.clientSecret.Clear();
 			this.queryParameters.Clear();
 			this.fileList.Clear();
 			this.fileContent.l();
-			this.folderId.D();
+			this.folderId.Clear();
 			// "default" selects the branch in ApplyDefaultFields that uses the caller's field
 			// list. Any other text here replaces that list.
-			this.defaultFieldsMode.S("default");
-			this.fileName.D();
-			this.mimeType.D();
+			this.defaultFieldsMode.Set("default");
+			this.fileName.Clear();
+			this.mimeType.Clear();
 			this.fieldsList.Clear();
-			this.searchQuery.D();
-			this.sortOrder.D();
-			this.pageToken.D();
+			this.searchQuery.Clear();
+			this.sortOrder.Clear();
+			this.pageToken.Clear();
 			// pageNumber starts at -1, like the result limits above.
 			this.pageNumber = -1;
-			this.parentPath.D();
-			this.userAgent.D();
-			this.contentType.D();
+			this.parentPath.Clear();
+			this.userAgent.Clear();
+			this.contentType.Clear();
 			// The same endpoints and scope as in the constructor are passed again, so a reset
 			// restores the authorizer settings too.
 			this.authorizer.g("https://accounts.google.com/o/oauth2/auth",
@@ -203,7 +203,7 @@ namespace CloudStorage
 		/// </summary>
 		public override void GB(string value)
 		{
-			this.contentType.S(value);
+			this.contentType.Set(value);
 			base.GB(value);
 		}
 
@@ -212,12 +212,12 @@ namespace CloudStorage
 		/// </summary>
 		public override string dy()
 		{
-			return contentType.K();
+			return contentType.GetText();
 		}
 
 		public string GetAccountEmail()
 		{
-			return accountEmail.K();
+			return accountEmail.GetText();
 		}
 
 		public void SetAccountEmail(string value)
@@ -227,17 +227,17 @@ namespace CloudStorage
 			// the email is stored.
 			if ((this.W(value) > 0) && (this.W(this.GetClientId()) > 0))
 				this.SetClientId("");
-			this.accountEmail.S(value);
+			this.accountEmail.Set(value);
 		}
 
 		public string GetAccountPassword()
 		{
-			return accountPassword.K();
+			return accountPassword.GetText();
 		}
 
 		public void SetAccountPassword(string value)
 		{
-			accountPassword.S(value);
+			accountPassword.Set(value);
 		}
 
 		public ObjectList2 GetExcludedFileIds()
@@ -311,7 +311,7 @@ namespace CloudStorage
 
 		public void SetUserAgent(string value)
 		{
-			parentPath.S(value);
+			parentPath.Set(value);
 		}
 
 		public int GetMaxSharedDriveResults()
@@ -330,7 +330,7 @@ namespace CloudStorage
 
 		public string GetClientId()
 		{
-			return clientId.K();
+			return clientId.GetText();
 		}
 
 		public void SetClientId(string value)
@@ -340,17 +340,17 @@ namespace CloudStorage
 			// setting one value will no longer clear the other.
 			if ((this.W(value) > 0) && (this.W(this.GetAccountEmail()) > 0))
 				this.SetAccountEmail("");
-			clientId.S(value);
+			clientId.Set(value);
 		}
 
 		public string GetClientSecret()
 		{
-			return clientSecret.K();
+			return clientSecret.GetText();
 		}
 
 		public void SetClientSecret(string value)
 		{
-			clientSecret.S(value);
+			clientSecret.Set(value);
 		}
 
 		public ObjectList2 GetStringsList()
@@ -375,12 +375,12 @@ namespace CloudStorage
 
 		public string GetFolderId()
 		{
-			return folderId.K();
+			return folderId.GetText();
 		}
 
 		public void SetFolderId(string value)
 		{
-			folderId.S(value);
+			folderId.Set(value);
 		}
 
 		public ObjectList2 GetFileList()
@@ -390,32 +390,32 @@ namespace CloudStorage
 
 		public string GetFileName()
 		{
-			return fileName.K();
+			return fileName.GetText();
 		}
 
 		public void SetFileName(string value)
 		{
-			fileName.S(value);
+			fileName.Set(value);
 		}
 
 		public string GetMimeType()
 		{
-			return mimeType.K();
+			return mimeType.GetText();
 		}
 
 		public void SetMimeType(string value)
 		{
-			mimeType.S(value);
+			mimeType.Set(value);
 		}
 
 		public string GetSearchQuery()
 		{
-			return searchQuery.K();
+			return searchQuery.GetText();
 		}
 
 		public void SetSearchQuery(string value)
 		{
-			searchQuery.S(value);
+			searchQuery.Set(value);
 		}
 
 		public ObjectList2 GetFieldsList()
@@ -881,7 +881,7 @@ namespace CloudStorage
 				this.jR("fields", fields);
 				return;
 			}
-			this.jM("fields", this.defaultFieldsMode.K());
+			this.jM("fields", this.defaultFieldsMode.GetText());
 			return;
 		}
 
@@ -978,16 +978,16 @@ namespace CloudStorage
 			switch (mode)
 			{
 				case 3:
-					target.S("allDrives");
+					target.Set("allDrives");
 					break;
 				case 2:
-					target.S("drive");
+					target.Set("drive");
 					break;
 				case 1:
-					target.S("domain");
+					target.Set("domain");
 					break;
 				default:
-					target.S("user");
+					target.Set("user");
 					break;
 			}
 		}
@@ -1001,12 +1001,12 @@ namespace CloudStorage
 		{
 			TextBuffer2 sourceType = new TextBuffer2();
 			TextBuffer2 exportType = new TextBuffer2();
-			target.S(entry.W());
-			sourceType.S(entry.e());
-			if (target.W() > 0 && sourceType.W() > 0)
+			target.Set(entry.W());
+			sourceType.Set(entry.e());
+			if (target.Length() > 0 && sourceType.Length() > 0)
 			{
 				ResolveExportMimeType(sourceType, exportType);
-				if (sourceType.W() > 0 && exportType.W() > 0)
+				if (sourceType.Length() > 0 && exportType.Length() > 0)
 				{
 					// The check runs on copies, so whatever b() does to them never reaches target
 					// or exportType.
@@ -1016,9 +1016,9 @@ namespace CloudStorage
 					exportCopy.eG(exportType);
 					currentCopy.b();
 					exportCopy.b();
-					if (!currentCopy.ee(exportCopy.K()))
+					if (!currentCopy.EndsWith(exportCopy.GetText()))
 					{
-						target.v(exportType.K());
+						target.Append(exportType.GetText());
 					}
 				}
 			}
@@ -1064,22 +1064,22 @@ namespace CloudStorage
 			switch (level)
 			{
 				case 5:
-					target.S("organizer");
+					target.Set("organizer");
 					break;
 				case 4:
-					target.S("fileOrganizer");
+					target.Set("fileOrganizer");
 					break;
 				case 3:
-					target.S("owner");
+					target.Set("owner");
 					break;
 				case 2:
-					target.S("writer");
+					target.Set("writer");
 					break;
 				case 1:
-					target.S("commenter");
+					target.Set("commenter");
 					break;
 				default:
-					target.S("reader");
+					target.Set("reader");
 					break;
 			}
 		}
@@ -1113,16 +1113,16 @@ namespace CloudStorage
 			switch (level)
 			{
 				case 3:
-					target.S("anyone");
+					target.Set("anyone");
 					break;
 				case 2:
-					target.S("domain");
+					target.Set("domain");
 					break;
 				case 1:
-					target.S("group");
+					target.Set("group");
 					break;
 				default:
-					target.S("user");
+					target.Set("user");
 					break;
 			}
 		}

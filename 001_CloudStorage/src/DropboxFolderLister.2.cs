@@ -11,8 +11,8 @@ namespace CloudStorage
 			W("Resource", folderPath, true, true, true, false, false, request);
 			base.K();
 			await dud.Lq();
-			await i("path", request.K());
-			await f("parent_rev", dwa.K(), 2);
+			await i("path", request.GetText());
+			await f("parent_rev", dwa.GetText(), 2);
 			await dud.LE();
 			await T(dwf ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
 		}
@@ -22,7 +22,7 @@ namespace CloudStorage
 			TextBuffer2 request = new TextBuffer2();
 			W("Resource", path, true, true, true, true, false, request);
 			UploadPlan options = new UploadPlan();
-			await q(request.K(), options);
+			await q(request.GetText(), options);
 			// An attempts value of 1 marks the item as a folder, which is sent to download_zip and
 			// never takes the export or thumbnail options.
 			bool isFolder = options.GetAttempts() == 1;
@@ -31,17 +31,17 @@ namespace CloudStorage
 			bool exportRequired = !isFolder && W(options.GetKind()) > 0;
 			base.K();
 			await dud.Lq();
-			await i("path", request.K());
+			await i("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
 			// which is the get_thumbnail case below.
 			if (!isFolder && dvz == 1)
 			{
 				o(y, request);
-				await i("format", request.K());
+				await i("format", request.GetText());
 				F(dwp, request);
-				await i("mode", request.K());
+				await i("mode", request.GetText());
 				T(dwq, request);
-				await i("size", request.K());
+				await i("size", request.GetText());
 			}
 			await dud.LE();
 			// Content endpoints take their JSON in the "arg" header, so it is set before the
@@ -59,14 +59,14 @@ namespace CloudStorage
 			{
 				TextBuffer2 extension = new TextBuffer2();
 				TextBuffer2 localPath = new TextBuffer2();
-				extension.S(".");
-				extension.v(options.GetKind());
+				extension.Set(".");
+				extension.Append(options.GetKind());
 				extension.b();
-				localPath.S(icf.Vy());
+				localPath.Set(icf.Vy());
 				localPath.b();
 				// For a kind of "docx" the check looks for ".docx", so a path already ending in
 				// ".docx" is left as it is.
-				if (!localPath.ee(extension.K()))
+				if (!localPath.EndsWith(extension.GetText()))
 				{
 					icf.q(".");
 					icf.q(options.GetKind());
@@ -117,18 +117,18 @@ namespace CloudStorage
 			TextBuffer2 request = new TextBuffer2();
 			W("FolderResource", path, true, true, true, false, true, request);
 			TextBuffer2 url = new TextBuffer2();
-			url.S("https://api.dropboxapi.com/2/files/list_folder");
-			url.v("/get_latest_cursor");
+			url.Set("https://api.dropboxapi.com/2/files/list_folder");
+			url.Append("/get_latest_cursor");
 			base.K();
 			await dud.Lq();
-			await i("path", request.K());
+			await i("path", request.GetText());
 			await base.R("recursive", dwg);
 			await base.R("include_deleted", N);
 			await base.R("include_mounted_folders", A);
 			if (O > 0)
 				await f("limit", O);
 			await dud.LE();
-			await T(url.K(), 2, dud.r());
+			await T(url.GetText(), 2, dud.r());
 			bool hasCursor = await l("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
 			n(hasCursor ? I() : "");
@@ -139,7 +139,7 @@ namespace CloudStorage
 			TextBuffer2 request = new TextBuffer2();
 			W("Resource", path, true, true, true, true, false, request);
 			UploadPlan options = new UploadPlan();
-			await i(request.K(), options);
+			await i(request.GetText(), options);
 			// j is cleared first, so it holds only the item just listed.
 			j.Clear();
 			j.Add(options);
@@ -150,21 +150,21 @@ namespace CloudStorage
 		{
 			TextBuffer2 request = new TextBuffer2();
 			W("FolderResource", path, true, true, true, false, true, request);
-			await U(0, request.K(), "");
+			await U(0, request.GetText(), "");
 		}
 
 		private async Task FolderOperationAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
 			W("FolderResource", path, true, true, true, false, true, request);
-			await U(1, request.K(), "");
+			await U(1, request.GetText(), "");
 		}
 
 		private async Task FileOperationAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
 			W("FileResource", path, true, true, true, false, false, request);
-			await U(2, request.K(), "");
+			await U(2, request.GetText(), "");
 		}
 	}
 }

@@ -35,10 +35,10 @@ namespace CloudStorage
             // unbalanced.
             if (sinceTicks > 0 && AutoCloseFlag) {
                 // Fail before anything is written when no session id is held.
-                if (h.W() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
+                if (h.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
                 await dud.W("cursor");
                 await dud.Lq();
-                await i("session_id", h.K());
+                await i("session_id", h.GetText());
                 await m("offset", sinceTicks);
                 await dud.LE();
                 await dud.W("commit");
@@ -51,41 +51,41 @@ namespace CloudStorage
                 await dud.W("mode");
                 await dud.Lq();
                 await i(".tag", cursor);
-                await i("update", dwa.K());
+                await i("update", dwa.GetText());
                 await dud.LE();
             } else {
                 await i("mode", cursor);
             };
             await R("autorename", dwh);
-            await f("client_modified", f(dwr.K(), d.K(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await f("client_modified", f(dwr.GetText(), d.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
             await R("mute", dwd);
             await dud.LE();
             // Closes the commit object opened above, so the condition must match the earlier one.
             if (sinceTicks > 0 && AutoCloseFlag) {
                 await dud.LE();
             };
-            buffer.S(dud.r());
+            buffer.Set(dud.r());
         }
 
         public async Task UploadRangeAsync(string path, bool overwrite) {
             TextBuffer2 rangeBuffer = new TextBuffer2();
             // Keep the existing headers so the finally block can restore them.
             TextBuffer2 headerBuffer = new TextBuffer2();
-            headerBuffer.S(GetOtherHeaders());
+            headerBuffer.Set(GetOtherHeaders());
             try {
                 ResumeIfNeeded(overwrite);
                 if (StartByte > 0) {
-                    rangeBuffer.S(GetOtherHeaders());
+                    rangeBuffer.Set(GetOtherHeaders());
                     // Make sure the existing headers end with CRLF before the Range line is
                     // appended.
-                    if (rangeBuffer.W() > 0 && !rangeBuffer.ee("\r\n")) {
-                        rangeBuffer.v("\r\n");
+                    if (rangeBuffer.Length() > 0 && !rangeBuffer.EndsWith("\r\n")) {
+                        rangeBuffer.Append("\r\n");
                     };
                     // Open-ended range, so StartByte 1024 sends "Range: bytes=1024-".
-                    rangeBuffer.v(@"Range: bytes=");
-                    rangeBuffer.J(StartByte);
-                    rangeBuffer.v("-\r\n");
-                    SetOtherHeaders(rangeBuffer.K());
+                    rangeBuffer.Append(@"Range: bytes=");
+                    rangeBuffer.Append(StartByte);
+                    rangeBuffer.Append("-\r\n");
+                    SetOtherHeaders(rangeBuffer.GetText());
                 }
                 dwv = true;
                 BeginTransfer(overwrite);
@@ -94,7 +94,7 @@ namespace CloudStorage
             finally {
                 // Put the saved headers back even on failure, so the Range line never carries over
                 // to later requests.
-                SetOtherHeaders(headerBuffer.K());
+                SetOtherHeaders(headerBuffer.GetText());
                 FinishTransfer();
             };
             await StartUploadAsync(dwi, overwrite);

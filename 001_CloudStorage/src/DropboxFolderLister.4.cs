@@ -29,25 +29,25 @@ namespace CloudStorage
                         // cursor.
                         if (mode == 1)
                         {
-                            isContinuation = (dwj.W() > 0);
+                            isContinuation = (dwj.Length() > 0);
                             cursor.eG(dwj);
                         }
                         else
                         {
-                            isContinuation = (dvv.W() > 0);
+                            isContinuation = (dvv.Length() > 0);
 
                             if (isContinuation)
                                 cursor.eG(dvv);
                             else
                                 cursor.eG(dwe);
                         }
-                        url.S("https://api.dropboxapi.com/2/files/list_folder");
+                        url.Set("https://api.dropboxapi.com/2/files/list_folder");
                         // Any cursor switches to the continue endpoint, which accepts only the
                         // cursor, so path and flags are sent only on a fresh listing.
-                        if (cursor.W() > 0)
+                        if (cursor.Length() > 0)
                         {
-                            url.v("/continue");
-                            await i("cursor", cursor.K());
+                            url.Append("/continue");
+                            await i("cursor", cursor.GetText());
                         }
                         else
                         {
@@ -67,10 +67,10 @@ namespace CloudStorage
                     {
                         // List Revisions
                         int revisionMode = (dwb != 0) ? dwb : (Qv(path)) ? 2 : 1;
-                        url.S("https://api.dropboxapi.com/2/files/list_revisions");
+                        url.Set("https://api.dropboxapi.com/2/files/list_revisions");
                         D(revisionMode, modeText);
                         await i("path", path);
-                        await i("mode", modeText.K());
+                        await i("mode", modeText.GetText());
                         if (k > 0)
                         {
                             await f("limit", k);
@@ -80,17 +80,17 @@ namespace CloudStorage
                 case 3:
                     {
                         // Search (Continued)
-                        if (dwn.W() > 0)
+                        if (dwn.Length() > 0)
                         {
                             isContinuation = true;
-                            url.S("https://api.dropboxapi.com/2/files/search/continue_v2");
-                            await i("cursor", dwn.K());
+                            url.Set("https://api.dropboxapi.com/2/files/search/continue_v2");
+                            await i("cursor", dwn.GetText());
                         }
                         else
                         {
                             StringList2 values = new StringList2();
 
-                            url.S("https://api.dropboxapi.com/2/files/search_v2");
+                            url.Set("https://api.dropboxapi.com/2/files/search_v2");
                             await i("query", query);
                             // Search filters go in a nested options object, closed before the
                             // outer body.
@@ -98,13 +98,13 @@ namespace CloudStorage
                             await dud.Lq();
                             await f("path", path, 2);
                             U(dwm, modeText);
-                            await i("file_status", modeText.K());
+                            await i("file_status", modeText.GetText());
                             await ((ClientBase)this).R("filename_only", Q);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
-                            a(dwk.K(), ",", values);
+                            a(dwk.GetText(), ",", values);
                             await X("file_categories", values, 2);
-                            a(dwl.K(), ",", values);
+                            a(dwl.GetText(), ",", values);
                             await X("file_extensions", values, 2);
                             if (dwc > 0)
                             {
@@ -118,7 +118,7 @@ namespace CloudStorage
             await dud.LE();
             // Sends the JSON body built above as a POST to the chosen endpoint; the body object is
             // closed just before.
-            await T(url.K(), 2, dud.r());
+            await T(url.GetText(), 2, dud.r());
             // Prior results are kept only when the same mode ran last and this call is a
             // continuation, so continued pages accumulate; any fresh listing or mode switch starts
             // from an empty collection.

@@ -8,7 +8,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     TextBuffer2 buffer = new TextBuffer2();
     bool isFile = true;
     if (await t(path, "/.tag") != false) {
-      buffer.S(I());
+      buffer.Set(I());
       entry.SetFinished(buffer.Z("deleted"));
       isFile = !buffer.Z("folder");
     }
@@ -57,20 +57,20 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
     if (isFile) {
       if (await t(path, "/client_modified") != false)
-        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.K()));
+        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.GetText()));
       if (await t(path, "/export_info/export_as") != false)
         entry.SetKind(I());
       if (await t(path, "/content_hash") != false)
         entry.SetDescription(I());
       if (await t(path, "/server_modified") != false)
-        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.K()));
+        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.GetText()));
       if (await t(path, "/rev") != false) {
-        buffer.S("rev:");
-        buffer.v(I());
+        buffer.Set("rev:");
+        buffer.Append(I());
         // Only a non-empty rev is stored: the buffer already holds the four characters of "rev:",
         // so a length of 4 means the revision text was empty.
-        if (buffer.W() > 4)
-          entry.SetFooter(buffer.K());
+        if (buffer.Length() > 4)
+          entry.SetFooter(buffer.GetText());
       }
       if (await t(path, "/size") != false)
         entry.SetSize(Z());
@@ -85,7 +85,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     for (int i = 1; i <= count; i++) {
       ChunkInfo link = new ChunkInfo();
       linkPath.I("/json/links/[%d]", i);
-      await LoadSharedLinkAsync(linkPath.K(), link);
+      await LoadSharedLinkAsync(linkPath.GetText(), link);
       dvq.Add(link);
       FireSharedLinkList(link.GetLocation(), link.GetMime(), link.GetHash(), link.GetChecksum(), link.GetChunkIndex(), link.GetChunkCount(), link.GetName());
       link = null;
@@ -118,23 +118,23 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     TextBuffer2 parentPath;
     UploadPlan metadata;
     // Returns with the source untouched when eZ rejects it, so no metadata lookup is made.
-    if (!eZ(source.K())) return;
+    if (!eZ(source.GetText())) return;
     parentPath = new TextBuffer2();
     metadata = new UploadPlan();
-    parentPath.S(source.K());
+    parentPath.Set(source.GetText());
     // Cuts the path at its last '/', leaving the parent directory, so only the parent is looked up
     // and the leaf keeps its own spelling.
     parentPath.n(0, parentPath.eM('/'));
-    await LoadMetadataAsync(parentPath.K(), metadata);
+    await LoadMetadataAsync(parentPath.GetText(), metadata);
     // Swaps the parent prefix for the lowercase path_lower the service returned, so later requests
     // use the stored case of the parent.
-    source.r(parentPath.K(), metadata.GetBody());
+    source.r(parentPath.GetText(), metadata.GetBody());
   }
 
   public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
     // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
     // file from being uploaded partway.
-    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.W() == 0)
+    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.Length() == 0)
       throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
     ValidateLocalFileReadable();
@@ -145,9 +145,9 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // and not the source's.
     if ((size > 0 || UploadStream != null) && IsEncryptionConfigured()) {
       GenerateTempPath(tempFile);
-      await ProcessFileAsync(tempFile.K(), true, dwi, UploadStream);
+      await ProcessFileAsync(tempFile.GetText(), true, dwi, UploadStream);
       isTempFile = true;
-      size = GetFileSize(tempFile.K());
+      size = GetFileSize(tempFile.GetText());
     }
 
     TextBuffer2 savedHeader = new TextBuffer2();
@@ -156,8 +156,8 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // Header, metadata and the iS setting are saved first so the finally block can restore them
     // even when the upload throws.
     try {
-      savedHeader.S(eV());
-      savedMetadata.S(GetOtherHeaders());
+      savedHeader.Set(eV());
+      savedMetadata.Set(GetOtherHeaders());
       ClearLogs();
       LX("application/octet-stream");
       LogRequestResponse = true;
@@ -166,21 +166,21 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       // is cleared only after the commit succeeds.
       if (size > 0 && AutoCloseFlag) {
         iS(0);
-        await TransferFileAsync(size, dwi, tempFile.K());
+        await TransferFileAsync(size, dwi, tempFile.GetText());
         await c(sourcePath, targetPath, size, arg);
-        AddHeader("arg", arg.K());
+        AddHeader("arg", arg.GetText());
         await SendCommandAsync("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
-        h.D();
+        h.Clear();
       } else {
         await c(sourcePath, targetPath, size, arg);
-        AddHeader("arg", arg.K());
-        await pm(size, tempFile.K());
+        AddHeader("arg", arg.GetText());
+        await pm(size, tempFile.GetText());
       }
       arg = null;
     } finally {
-      if (isTempFile) DeleteFileQuietly(tempFile.K());
-      LX(savedHeader.K());
-      SetOtherHeaders(savedMetadata.K());
+      if (isTempFile) DeleteFileQuietly(tempFile.GetText());
+      LX(savedHeader.GetText());
+      SetOtherHeaders(savedMetadata.GetText());
       iS(savedSetting);
       LogRequestResponse = false;
       ResetRequestState();

@@ -33,14 +33,14 @@ namespace CloudStorage
 		/// </summary>
 		private async Task UploadChunkAsync(ByteBuffer2 chunk, long offset)
 		{
-			bool isNewSession = h.W() == 0;
+			bool isNewSession = h.Length() == 0;
 			if (!isNewSession) {
 				TextBuffer2 payload = new TextBuffer2();
 				try {
 					// The cursor offset is StartByte, the byte count already sent in this session,
 					// not the offset argument; the server checks it against what it has received.
-					payload.I("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.K(), StartByte);
-					AddHeader("arg", payload.K());
+					payload.I("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.GetText(), StartByte);
+					AddHeader("arg", payload.GetText());
 				} finally {
 					payload = null;
 				}
@@ -54,7 +54,7 @@ namespace CloudStorage
 					// raised as a service error instead of retrying with no cursor.
 					throw new ApiException(600, "Failed to create upload session.");
 				} else {
-					h.S(I());
+					h.Set(I());
 				}
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at
@@ -71,7 +71,7 @@ namespace CloudStorage
 			TextBuffer2 log = new TextBuffer2();
 			r();
 			try {
-				due.p(error.K());
+				due.p(error.GetText());
 				await due.LP();
 				due.C("/json/error/.tag");
 				log.I("Server Error [%s]", I());
@@ -79,24 +79,24 @@ namespace CloudStorage
 				// present.
 				bool isUserMessage = await l("/json/user_message");
 				if (isUserMessage) {
-					log.M(": %s", I());
+					log.AppendFormat(": %s", I());
 				} else {
 					bool hasSummary = await l("/json/error_summary");
 					if (hasSummary) {
-						log.M(": %s", I());
-						log.eu('.');
+						log.AppendFormat(": %s", I());
+						log.Append('.');
 					}
 				}
 			} catch (Exception) {
 				// If the reply cannot be parsed as JSON, the raw reply text becomes the message.
-				log.n(error.r());
+				log.Append(error.GetText());
 			}
 			// Token errors get code 603, apart from the general 600, so callers can tell an
 			// authorization failure from other service errors.
-			if ((log.eJ("invalid_access_token")) || (log.eJ("expired_access_token"))) {
-				throw new ApiException(603, log.K());
+			if ((log.Contains("invalid_access_token")) || (log.Contains("expired_access_token"))) {
+				throw new ApiException(603, log.GetText());
 			} else {
-				throw new ApiException(600, log.K());
+				throw new ApiException(600, log.GetText());
 			}
 		}
 
@@ -108,7 +108,7 @@ namespace CloudStorage
 			if (count < 0) {
 				count = data.Length;
 			}
-			if ((dwt.x()) && !(dwu) && (dvu.W() == 0)) {
+			if ((dwt.x()) && !(dwu) && (dvu.Length() == 0)) {
 				if (dwt.I()) {
 					await dwt.v(false);
 				}
@@ -123,23 +123,23 @@ namespace CloudStorage
 						// Saved values are cleared for this request and put back in the finally
 						// block below, so they are only left out of this one call.
 						if (dwu) {
-							offsetBuilder.S(po());
+							offsetBuilder.Set(po());
 							Ql("");
 						}
 						if (dwv) {
-							tagBuilder.S(eV());
+							tagBuilder.Set(eV());
 							LX("");
 						}
 						pp(path, argBuilder);
-						LW(argBuilder.K());
+						LW(argBuilder.GetText());
 						x(data, 0, count);
 						await SendWithRetryAsync(total, isLast);
 					} finally {
-						if (offsetBuilder.W() > 0) {
-							Ql(offsetBuilder.K());
+						if (offsetBuilder.Length() > 0) {
+							Ql(offsetBuilder.GetText());
 						}
-						if (tagBuilder.W() > 0) {
-							LX(tagBuilder.K());
+						if (tagBuilder.Length() > 0) {
+							LX(tagBuilder.GetText());
 						}
 						// Logs are dropped unless request and response logging is on, but the
 						// transfer record is always written and the request state always reset,

@@ -95,11 +95,11 @@ namespace CloudStorage {
 		public bool IsIncludeDeleted() { return includeDeleted; }
 		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
 		private bool IncludeDeleted() { return isSecure; }
-		private void SetSharedLinksMarker(string value) { sharedLinksCursor.S(value); }
-		private new void v(string value) { pageCursor.S(value); }
-		private void n(string value) { latestCursor.S(value); }
-		private new void p(string value) { continueCursor.S(value); }
-		private void ee(string value) { searchCursor.S(value); }
+		private void SetSharedLinksMarker(string value) { sharedLinksCursor.Set(value); }
+		private new void v(string value) { pageCursor.Set(value); }
+		private void n(string value) { latestCursor.Set(value); }
+		private new void p(string value) { continueCursor.Set(value); }
+		private void ee(string value) { searchCursor.Set(value); }
 		private bool ReadBool() { return S(); }
 		private string ReadText() { return I(); }
 		private string GetText() { return I(); }
@@ -168,9 +168,9 @@ namespace CloudStorage {
 			TextBuffer2 name = new TextBuffer2();
 			TextBuffer2 parent = new TextBuffer2();
 			SplitPath(localPath, parent, name, folder);
-			output.S(remotePath);
-			if (output.W() == 0 || !output.ee("/")) output.r('/');
-			output.v(name.K());
+			output.Set(remotePath);
+			if (output.Length() == 0 || !output.EndsWith("/")) output.Append('/');
+			output.Append(name.GetText());
 		}
 
 		/// <summary>Each fragment of a session upload goes out through WriteChunkAsync (upload_session/start, then append_v2).</summary>

@@ -268,10 +268,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.accountId.K();
+            value = this.owner.accountId.GetText();
             return true;
           }
-          this.owner.accountId.S(this.request.U());
+          this.owner.accountId.Set(this.request.U());
           value = "";
           return true;
         }
@@ -279,11 +279,11 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.sharedLinkUrl.K();
+            value = this.owner.sharedLinkUrl.GetText();
             return true;
           }
           // CreateShareLink later sends this buffer as the expires field.
-          this.owner.sharedLinkUrl.S(this.request.U());
+          this.owner.sharedLinkUrl.Set(this.request.U());
           value = "";
           return true;
         }
@@ -291,12 +291,12 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.lastCursor.K();
+            value = this.owner.lastCursor.GetText();
             return true;
           }
           // CreateShareLink sends this buffer as link_password, but only when createLinkVisibility
           // is 2.
-          this.owner.lastCursor.S(this.request.U());
+          this.owner.lastCursor.Set(this.request.U());
           value = "";
           return true;
         }
@@ -317,10 +317,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.fileName.K();
+            value = this.owner.fileName.GetText();
             return true;
           }
-          this.owner.fileName.S(this.request.U());
+          this.owner.fileName.Set(this.request.U());
           value = "";
           return true;
         }
@@ -591,7 +591,7 @@ namespace CloudStorage {
             this.toRequest = new TextBuffer2();
             this.owner.ValidatePath("FromResource", this.fromPath, true, false, true, false, false, this.fromRequest);
             this.owner.ValidatePath("ToResourcePath", this.toPath, true, true, this.owner.includeDeleted, false, false, this.toRequest);
-            pending = this.owner.SendRequestAsync(this.fromRequest.K(), this.toRequest.K(), true).GetAwaiter();
+            pending = this.owner.SendRequestAsync(this.fromRequest.GetText(), this.toRequest.GetText(), true).GetAwaiter();
             if (!pending.IsCompleted)
             {
               this.state = 0;
@@ -716,7 +716,7 @@ namespace CloudStorage {
             ((ClientBase)this.owner).K();
             return this.owner.dud.Lq();
           case 2:
-            return this.owner.i("path", this.pathRequest.K());
+            return this.owner.i("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
@@ -809,11 +809,11 @@ namespace CloudStorage {
             this.owner.ValidatePath("Resource", this.resourcePath, true, true, true, false, false, this.linkRequest);
             // Visibility 2 needs a password. The check runs right after path validation and before
             // any body step, so error 202 leaves nothing sent.
-            if ((this.owner.createLinkVisibility == 2) && (this.owner.lastCursor.W() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
+            if ((this.owner.createLinkVisibility == 2) && (this.owner.lastCursor.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
             ((ClientBase)this.owner).K();
             return this.owner.dud.Lq();
           case 1:
-            return this.owner.i("path", this.linkRequest.K());
+            return this.owner.i("path", this.linkRequest.GetText());
           case 2:
             return this.owner.dud.W("settings");
           case 3:
@@ -822,14 +822,14 @@ namespace CloudStorage {
             // linkRequest is reused. Its path is consumed in step 1, and steps 4 and 5 refill it
             // before it is read again.
             this.owner.WriteSharingPolicy(this.owner.createLinkVisibility, this.linkRequest);
-            return this.owner.i("requested_visibility", this.linkRequest.K());
+            return this.owner.i("requested_visibility", this.linkRequest.GetText());
           case 5:
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.
-            this.linkRequest.S((this.owner.createLinkVisibility == 2) ? this.owner.lastCursor.K() : "");
-            return this.owner.f("link_password", this.linkRequest.K(), 2);
+            this.linkRequest.Set((this.owner.createLinkVisibility == 2) ? this.owner.lastCursor.GetText() : "");
+            return this.owner.f("link_password", this.linkRequest.GetText(), 2);
           case 6:
-            return this.owner.f("expires", this.owner.sharedLinkUrl.K(), 2);
+            return this.owner.f("expires", this.owner.sharedLinkUrl.GetText(), 2);
           case 7:
             return this.owner.dud.LE();
           case 8:

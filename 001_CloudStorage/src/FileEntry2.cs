@@ -30,16 +30,16 @@ namespace CloudStorage
 		/// </summary>
 		public FileEntry2(int kind, string id, long timestamp, string name, bool shared, string pathLower, string pathDisplay, string contentHash, string rev, string serverModified, string clientModified, int count, string mediaInfo, string sharing, long bytes)
 		{
-			this.id.S(id);
-			this.name.S(name);
-			this.pathLower.S(pathLower);
-			this.pathDisplay.S(pathDisplay);
-			this.contentHash.S(contentHash);
-			this.rev.S(rev);
-			this.serverModified.S(serverModified);
-			this.clientModified.S(clientModified);
-			this.mediaInfo.S(mediaInfo);
-			this.sharing.S(sharing);
+			this.id.Set(id);
+			this.name.Set(name);
+			this.pathLower.Set(pathLower);
+			this.pathDisplay.Set(pathDisplay);
+			this.contentHash.Set(contentHash);
+			this.rev.Set(rev);
+			this.serverModified.Set(serverModified);
+			this.clientModified.Set(clientModified);
+			this.mediaInfo.Set(mediaInfo);
+			this.sharing.Set(sharing);
 			this.count = count;
 			this.kind = kind;
 			this.shared = shared;
@@ -57,16 +57,16 @@ namespace CloudStorage
 
 		public void Reset()
 		{
-			id.D();
-			name.D();
-			pathLower.D();
-			pathDisplay.D();
-			contentHash.D();
-			rev.D();
-			serverModified.D();
-			clientModified.D();
-			mediaInfo.D();
-			sharing.D();
+			id.Clear();
+			name.Clear();
+			pathLower.Clear();
+			pathDisplay.Clear();
+			contentHash.Clear();
+			rev.Clear();
+			serverModified.Clear();
+			clientModified.Clear();
+			mediaInfo.Clear();
+			sharing.Clear();
 			kind = 0;
 			count = 0;
 			shared = false;
@@ -83,52 +83,52 @@ namespace CloudStorage
 
 		public string GetId()
 		{
-			return id.K();
+			return id.GetText();
 		}
 
 		public string GetName()
 		{
-			return name.K();
+			return name.GetText();
 		}
 
 		public string GetPathLower()
 		{
-			return pathLower.K();
+			return pathLower.GetText();
 		}
 
 		public string GetPathDisplay()
 		{
-			return pathDisplay.K();
+			return pathDisplay.GetText();
 		}
 
 		public string GetContentHash()
 		{
-			return contentHash.K();
+			return contentHash.GetText();
 		}
 
 		public string GetRev()
 		{
-			return rev.K();
+			return rev.GetText();
 		}
 
 		public string GetServerModified()
 		{
-			return serverModified.K();
+			return serverModified.GetText();
 		}
 
 		public string GetClientModified()
 		{
-			return clientModified.K();
+			return clientModified.GetText();
 		}
 
 		public string GetMediaInfo()
 		{
-			return mediaInfo.K();
+			return mediaInfo.GetText();
 		}
 
 		public string GetSharing()
 		{
-			return sharing.K();
+			return sharing.GetText();
 		}
 
 		public int GetCount()
@@ -158,52 +158,52 @@ namespace CloudStorage
 
 		public void SetId(string value)
 		{
-			id.S(value);
+			id.Set(value);
 		}
 
 		public void SetName(string value)
 		{
-			name.S(value);
+			name.Set(value);
 		}
 
 		public void SetPathLower(string value)
 		{
-			pathLower.S(value);
+			pathLower.Set(value);
 		}
 
 		public void SetPathDisplay(string value)
 		{
-			pathDisplay.S(value);
+			pathDisplay.Set(value);
 		}
 
 		public void SetContentHash(string value)
 		{
-			contentHash.S(value);
+			contentHash.Set(value);
 		}
 
 		public void SetRev(string value)
 		{
-			rev.S(value);
+			rev.Set(value);
 		}
 
 		public void SetServerModified(string value)
 		{
-			serverModified.S(value);
+			serverModified.Set(value);
 		}
 
 		public void SetClientModified(string value)
 		{
-			clientModified.S(value);
+			clientModified.Set(value);
 		}
 
 		public void SetMediaInfo(string value)
 		{
-			mediaInfo.S(value);
+			mediaInfo.Set(value);
 		}
 
 		public void SetSharing(string value)
 		{
-			sharing.S(value);
+			sharing.Set(value);
 		}
 
 		public void SetCount(int value)
@@ -237,7 +237,7 @@ namespace CloudStorage
 		/// </summary>
 		public object Clone()
 		{
-			return new FileEntry2(kind, id.K(), timestamp, name.K(), shared, pathLower.K(), pathDisplay.K(), contentHash.K(), rev.K(), serverModified.K(), clientModified.K(), count, mediaInfo.K(), sharing.K(), bytes);
+			return new FileEntry2(kind, id.GetText(), timestamp, name.GetText(), shared, pathLower.GetText(), pathDisplay.GetText(), contentHash.GetText(), rev.GetText(), serverModified.GetText(), clientModified.GetText(), count, mediaInfo.GetText(), sharing.GetText(), bytes);
 		}
 	}
 }

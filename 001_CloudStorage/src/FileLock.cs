@@ -27,9 +27,9 @@ namespace CloudStorage
 			// -1 marks offset, length, limit and cursor as unset, so a real zero offset can be
 			// told apart from no value.
 			cursor = offset = length = limit = -1L;
-			owner.D();
-			key.D();
-			name.D();
+			owner.Clear();
+			key.Clear();
+			name.Clear();
 		}
 
 		public bool IsLocked()
@@ -54,32 +54,32 @@ namespace CloudStorage
 
 		public string GetOwner()
 		{
-			return owner.K();
+			return owner.GetText();
 		}
 
 		public void SetOwner(string value)
 		{
-			owner.S(value);
+			owner.Set(value);
 		}
 
 		public string GetKey()
 		{
-			return key.K();
+			return key.GetText();
 		}
 
 		public void SetKey(string value)
 		{
-			key.S(value);
+			key.Set(value);
 		}
 
 		public string GetName()
 		{
-			return name.K();
+			return name.GetText();
 		}
 
 		public void SetName(string value)
 		{
-			name.S(value);
+			name.Set(value);
 		}
 
 		public long GetLength()

@@ -44,55 +44,55 @@ namespace CloudStorage {
 	sendMetadata = false;
 	sendMetadataOnCopy = false;
 	useHttps = true;
-	accessKey.D();
-	accountName.D();
+	accessKey.Clear();
+	accountName.Clear();
 	signer.K();
-	copyId.D();
-	copyProgress.D();
-	copyStatus.D();
-	copyStatusDescription.D();
-	endpointSuffix.S(".core.windows.net");
+	copyId.Clear();
+	copyProgress.Clear();
+	copyStatus.Clear();
+	copyStatusDescription.Clear();
+	endpointSuffix.Set(".core.windows.net");
 	metadata.Clear();
-	prefix.D();
+	prefix.Clear();
 	queryParams.Clear();
 	rangeList.Clear();
 	entries.Clear();
 	contentBytes.l();
-	marker.D();
-	shareName.D();
-	sharedAccessSignature.D();
+	marker.Clear();
+	shareName.Clear();
+	sharedAccessSignature.Clear();
 	shares.Clear();
-	nextMarker.D();
-	uploadUrl.D();
-	rawHeaders.D();
+	nextMarker.Clear();
+	uploadUrl.Clear();
+	rawHeaders.Clear();
 }
  public string GetAccessKey()  {
-	return accessKey.K();
+	return accessKey.GetText();
 }
  public void SetAccessKey(string value)  {
-	accessKey.S(value);
+	accessKey.Set(value);
 }
  public string GetAccountName()  {
-	return accountName.K();
+	return accountName.GetText();
 }
  public void SetAccountName(string value)  {
-	accountName.S(value);
+	accountName.Set(value);
 }
  public string GetEndpointSuffix()  {
-	return endpointSuffix.K();
+	return endpointSuffix.GetText();
 }
  /// <summary>
  /// Blank input restores the default suffix. A single trailing "/" is dropped so BuildUrl does not
  /// produce "//" before the share.
  /// </summary>
  public void SetEndpointSuffix(string value)  {
-	endpointSuffix.S(value);
+	endpointSuffix.Set(value);
 	endpointSuffix.x();
-	if (endpointSuffix.W() == 0) {
-		endpointSuffix.S(".core.windows.net");
+	if (endpointSuffix.Length() == 0) {
+		endpointSuffix.Set(".core.windows.net");
 	}
-	else if (endpointSuffix.ee("/")) {
-		endpointSuffix.n(0,endpointSuffix.W() - 1);
+	else if (endpointSuffix.EndsWith("/")) {
+		endpointSuffix.n(0,endpointSuffix.Length() - 1);
 	}
 }
  private int GetMaxResults()  {
@@ -111,25 +111,25 @@ namespace CloudStorage {
 	return metadata;
 }
  public string GetRawHeaders()  {
-	return rawHeaders.K();
+	return rawHeaders.GetText();
 }
  public void SetRawHeaders(string value)  {
-	rawHeaders.S(value);
+	rawHeaders.Set(value);
 }
  public string GetPrefix()  {
-	return prefix.K();
+	return prefix.GetText();
 }
  public void SetPrefix(string value)  {
-	prefix.S(value);
+	prefix.Set(value);
 }
  public ObjectList2 GetQueryParams()  {
 	return queryParams;
 }
  public override string GetLastRequestText()  {
-	return RangeHeader.K();
+	return RangeHeader.GetText();
 }
  public override void SetLastRequestText(string value)  {
-	RangeHeader.S(value);
+	RangeHeader.Set(value);
 }
  public ObjectList2 GetRangeList()  {
 	return rangeList;
@@ -141,33 +141,33 @@ namespace CloudStorage {
 	contentBytes.I(value);
 }
  public string GetMarker()  {
-	return marker.K();
+	return marker.GetText();
 }
  public void SetMarker(string value)  {
-	marker.S(value);
+	marker.Set(value);
 }
  public ObjectList2 GetEntries()  {
 	return entries;
 }
  public string GetDirectoryPath()  {
-	return shareName.K();
+	return shareName.GetText();
 }
  /// <summary>
  /// Every "/" is removed, so the share name can never contain a path separator.
  /// </summary>
  public void SetDirectoryPath(string value)  {
-	shareName.S(value);
+	shareName.Set(value);
 	shareName.r("/","");
 	shareName.Y();
 }
  public string GetSharedAccessSignature()  {
-	return sharedAccessSignature.K();
+	return sharedAccessSignature.GetText();
 }
  public string GetNextMarker()  {
-	return nextMarker.K();
+	return nextMarker.GetText();
 }
  public void SetNextMarker(string value)  {
-	nextMarker.S(value);
+	nextMarker.Set(value);
 }
  public ObjectList2 GetShares()  {
 	return shares;
@@ -193,13 +193,13 @@ namespace CloudStorage {
 	if (ctx.H("APIVersion") && ctx.a())
 		return "2018-03-28";
 	else if (ctx.H("CopyId") && ctx.a())
-		return copyId.K();
+		return copyId.GetText();
 	else if (ctx.H("CopyProgress") && ctx.a())
-		return copyProgress.K();
+		return copyProgress.GetText();
 	else if (ctx.H("CopyStatus") && ctx.a())
-		return copyStatus.K();
+		return copyStatus.GetText();
 	else if (ctx.H("CopyStatusDesc") && ctx.a())
-		return copyStatusDescription.K();
+		return copyStatusDescription.GetText();
 	else if (ctx.H("CreateShareQuota")) {
 		if (ctx.a())
 			return createShareQuota.ToString() ?? "";
@@ -242,9 +242,9 @@ namespace CloudStorage {
 	}
 	else if (ctx.H("SharedAccessSignature")) {
 		if (ctx.a())
-			return sharedAccessSignature.K();
+			return sharedAccessSignature.GetText();
 		else
-			sharedAccessSignature.S(ctx.U());
+			sharedAccessSignature.Set(ctx.U());
 	}
 	else
 		return await base.ExecuteBaseRequestAsync(ctx);
@@ -257,11 +257,11 @@ namespace CloudStorage {
 	ThrowIfEmpty(srcFilePath,"DestFilePath must be specified when calling this method.", true);
 	CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), srcFilePath, query);
+	BuildUrl(shareName.GetText(), srcFilePath, query);
 	AddHeader("comp", "copy");
 	AddHeader("copyid", copyId);
 	AddRequestHeader("x-ms-copy-action","abort");
-	await SendCommandAsync(query.K(), 5, "");
+	await SendCommandAsync(query.GetText(), 5, "");
 }
  public async System.Threading.Tasks.Task AddMetadataEntryAsync(string file, string name)  {
 	HeaderEntry item;
@@ -289,12 +289,12 @@ namespace CloudStorage {
 	if (last < 0) throw new ApiException(202, "Last must be greater than or equal to 0.");
 	if (last < first) throw new ApiException(202, "Last must be greater than or equal to First.");
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), filePath, query);
+	BuildUrl(shareName.GetText(), filePath, query);
 	AddHeader("comp", "range");
 	AddRequestHeader("x-ms-write", "clear");
 	ExtraBuffer.I("bytes=%lld-%lld", first, last);
-	AddRequestHeader("x-ms-range", ExtraBuffer.K());
-	await SendCommandAsync(query.K(), 5, "");
+	AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
+	await SendCommandAsync(query.GetText(), 5, "");
 }
  public async System.Threading.Tasks.Task<string> CopyFileAsync(string sourcePath, string destPath, string containerPath)  {
 	TextBuffer2 dest;
@@ -304,18 +304,18 @@ namespace CloudStorage {
 	ThrowIfEmpty(sourcePath,"FromFilePath must be specified when calling this method.", true);
 	ThrowIfEmpty(destPath, "ToFilePath must be specified when calling this method.", true);
 	source = new TextBuffer2();
-	source.S(((CharsetHolder)this).W(containerPath) > 0 ? containerPath : shareName.K());
+	source.Set(((CharsetHolder)this).W(containerPath) > 0 ? containerPath : shareName.GetText());
 	source.Y();
 	dest = new TextBuffer2();
-	BuildUrl(source.K(), destPath, dest);
-	BuildUrl(shareName.K(), sourcePath, ExtraBuffer);
-	AddRequestHeader("x-ms-copy-source",ExtraBuffer.K());
+	BuildUrl(source.GetText(), destPath, dest);
+	BuildUrl(shareName.GetText(), sourcePath, ExtraBuffer);
+	AddRequestHeader("x-ms-copy-source",ExtraBuffer.GetText());
 	if (sendMetadataOnCopy) AddMetadataHeaders();
-	await SendCommandAsync(dest.K(), 5, "");
+	await SendCommandAsync(dest.GetText(), 5, "");
 	ReadCopyStatus();
 	// The copy id is returned only while the copy is still pending. A copy that completes at once
 	// yields an empty string.
-	return copyStatus.Z("pending") ? copyId.K() : "";
+	return copyStatus.Z("pending") ? copyId.GetText() : "";
 }
  public async System.Threading.Tasks.Task<string> CreateFileAsync(string newPath, long newSize)  {
 	TextBuffer2 query;
@@ -325,12 +325,12 @@ namespace CloudStorage {
 	if (newSize < 0) throw new ApiException(202, "FileLength must be greater than or equal to 0.");
 	NormalizePath(newPath, ExtraBuffer);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	BuildUrl(shareName.GetText(), ExtraBuffer.GetText(), query);
 	AddRequestHeader("x-ms-type","file");
 	AddRequestHeaderLong("x-ms-content-length",newSize);
 	if (sendMetadata) AddMetadataHeaders();
-	await SendCommandAsync(query.K(), 5, "");
-	return ExtraBuffer.K();
+	await SendCommandAsync(query.GetText(), 5, "");
+	return ExtraBuffer.GetText();
 }
  public async System.Threading.Tasks.Task<string> CreateDirectoryAsync(string newPath)  {
 	TextBuffer2 query;
@@ -339,23 +339,23 @@ namespace CloudStorage {
 	ThrowIfEmpty(newPath,"NewFolderPath must be specified when calling this method.", true);
 	NormalizePath(newPath, ExtraBuffer);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	BuildUrl(shareName.GetText(), ExtraBuffer.GetText(), query);
 	AddHeader("restype", "directory");
 	if (sendMetadata) AddMetadataHeaders();
-	await SendCommandAsync(query.K(), 5, "");
-	return ExtraBuffer.K();
+	await SendCommandAsync(query.GetText(), 5, "");
+	return ExtraBuffer.GetText();
 }
  public async System.Threading.Tasks.Task CreateShareAsync()  {
 	TextBuffer2 query;
 
 	CheckShare();
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), "", query);
+	BuildUrl(shareName.GetText(), "", query);
 	AddHeader("restype","share");
 	if (createShareQuota > 0)
 		AddRequestHeaderInt("x-ms-share-quota",createShareQuota);
 	if (sendMetadata) AddMetadataHeaders();
-	await SendCommandAsync(query.K(), 5, "");
+	await SendCommandAsync(query.GetText(), 5, "");
 }
  public async System.Threading.Tasks.Task DeleteFileAsync(string path)  {
 	TextBuffer2 query;
@@ -363,8 +363,8 @@ namespace CloudStorage {
 	CheckShare();
 	ThrowIfEmpty(path,"FilePath must be specified when calling this method.", true);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), path, query);
-	await SendCommandAsync(query.K(), 6, "");
+	BuildUrl(shareName.GetText(), path, query);
+	await SendCommandAsync(query.GetText(), 6, "");
 }
  public async System.Threading.Tasks.Task DeleteDirectoryAsync(string path)  {
 	TextBuffer2 query;
@@ -372,20 +372,20 @@ namespace CloudStorage {
 	CheckShare();
 	ThrowIfEmpty(path, "FilePath must be specified when calling this method.", true);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), path, query);
+	BuildUrl(shareName.GetText(), path, query);
 	AddHeader("restype", "directory");
-	await SendCommandAsync(query.K(), 6, "");
+	await SendCommandAsync(query.GetText(), 6, "");
 }
  public async System.Threading.Tasks.Task DeleteShareAsync()  {
 	TextBuffer2	query;
 
 	CheckShare();
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), "", query);
+	BuildUrl(shareName.GetText(), "", query);
 	AddHeader("restype", "share");
 	if (deleteShareSnapshots)
 		AddRequestHeader("x-ms-delete-snapshots", "include");
-	await SendCommandAsync(query.K(), 6, "");
+	await SendCommandAsync(query.GetText(), 6, "");
 }
  public async System.Threading.Tasks.Task DownloadFileAsync(string filePath)  {
 	TextBuffer2 query, temp;
@@ -393,20 +393,20 @@ namespace CloudStorage {
 	CheckShare();
 	ThrowIfEmpty(filePath,"FilePath must be specified when calling this method.", true);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), filePath, query);
+	BuildUrl(shareName.GetText(), filePath, query);
 	try {
 		// Resume support: with no explicit range and a positive StartByte, only the bytes from
 		// StartByte onward are requested.
 		ResumeIfNeeded(true);
-		if (RangeHeader.W() == 0 && StartByte > 0) {
+		if (RangeHeader.Length() == 0 && StartByte > 0) {
 			temp = new TextBuffer2();
-			temp.S("bytes=");
-			temp.J(StartByte);
-			temp.r('-');
-			AddRequestHeader("x-ms-range", temp.K());
+			temp.Set("bytes=");
+			temp.Append(StartByte);
+			temp.Append('-');
+			AddRequestHeader("x-ms-range", temp.GetText());
 		}
 		BeginTransfer(true);
-		await SendRequestAsync2(query.K(), 1, "", false);
+		await SendRequestAsync2(query.GetText(), 1, "", false);
 	}
 	finally {
 		// Transfer state is closed even if the request fails.
@@ -433,8 +433,8 @@ namespace CloudStorage {
 	TextBuffer2 url;
 	TextBuffer2 url2;
 	CheckShare();
-	CheckNotEmpty(accountName.K(), "The Account property must be set before calling this method.");
-	CheckNotEmpty(accessKey.K(), "The AccessKey property must be set before calling this method.");
+	CheckNotEmpty(accountName.GetText(), "The Account property must be set before calling this method.");
+	CheckNotEmpty(accessKey.GetText(), "The AccessKey property must be set before calling this method.");
 	h = FindHeaderIndex(queryParams, "si");
 	if (h < 0 || ((CharsetHolder)this).W(((QueryParam)queryParams[h]).I()) == 0) {
 		CheckNotEmpty(permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
@@ -444,31 +444,31 @@ namespace CloudStorage {
 	NormalizePath(path, url);
 	// A lone "/" means the whole share, so it is treated as an empty path.
 	if (url.Z("/"))
-		url.D();
-	ExtraBuffer.D();
+		url.Clear();
+	ExtraBuffer.Clear();
 	try {
 		url2 = new TextBuffer2();
 		AddHeader("sv", "2018-03-28");
 		AddHeaderIfValue("sp", permissions);
 		AddHeaderIfValue("st", startTime);
 		AddHeaderIfValue("se", expiryTime);
-		AddHeader("sr", url.W() > 0 ? "f" : "s");
-		url2.S(shareName.K());
-		if (url.W() > 0)
-			url2.v(url.K());
+		AddHeader("sr", url.Length() > 0 ? "f" : "s");
+		url2.Set(shareName.GetText());
+		if (url.Length() > 0)
+			url2.Append(url.GetText());
 		AddQueryParams(true);
-		signer.R(accountName.K(), accessKey.K());
-		signer.J("file", url2.K(), AdditionalHeaders, ExtraBuffer);
-		AddHeader("sig", ExtraBuffer.K());
-		BuildUrl(shareName.K(), url.K(), url2);
-		BuildRequestUrl(url2.K(), ExtraBuffer);
+		signer.R(accountName.GetText(), accessKey.GetText());
+		signer.J("file", url2.GetText(), AdditionalHeaders, ExtraBuffer);
+		AddHeader("sig", ExtraBuffer.GetText());
+		BuildUrl(shareName.GetText(), url.GetText(), url2);
+		BuildRequestUrl(url2.GetText(), ExtraBuffer);
 	}
 	finally {
 		// The SAS parameters were added to the shared request state, so it is reset even if
 		// signing throws.
 		ResetRequestState();
 	}
-	return ExtraBuffer.K();
+	return ExtraBuffer.GetText();
 }
  public async System.Threading.Tasks.Task GetRangeListAsync(string filePath)  {
 	TextBuffer2 query;
@@ -478,9 +478,9 @@ namespace CloudStorage {
 	CheckShare();
 	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), filePath, query);
+	BuildUrl(shareName.GetText(), filePath, query);
 	AddHeader("comp", "rangelist");
-	await SendCommandAsync(query.K(), 1, "");
+	await SendCommandAsync(query.GetText(), 1, "");
 	U("/Ranges");
 	// Initialize the list before adding items
 	// to it.
@@ -512,14 +512,14 @@ namespace CloudStorage {
 	try {
 		ClearLogs();
 		query = new TextBuffer2();
-		BuildUrl(shareName.K(), "", query);
+		BuildUrl(shareName.GetText(), "", query);
 		AddHeader("restype","share");
-		await SendCommandAsync(query.K(), 3, "");
-		FillShareEntry(shareName.K(), share);
+		await SendCommandAsync(query.GetText(), 3, "");
+		FillShareEntry(shareName.GetText(), share);
 		ReadMetadataHeaders();
 		AddHeader("restype","share");
 		AddHeader("comp","stats");
-		await SendCommandAsync(query.K(), 1, "");
+		await SendCommandAsync(query.GetText(), 1, "");
 		U("/ShareStats/ShareUsage");
 		share.T(g());
 		shares.Clear();
@@ -539,22 +539,22 @@ namespace CloudStorage {
 	file = new TextBuffer2();
 	query = new TextBuffer2();
 	NormalizePath(path, file);
-	BuildUrl(shareName.K(), file.K(), query);
+	BuildUrl(shareName.GetText(), file.GetText(), query);
 	AddHeader("restype", "directory");
 	AddHeader("comp", "list");
-	AddHeaderIfValue("marker", marker.K());
-	AddHeaderIfValue("prefix", prefix.K());
+	AddHeaderIfValue("marker", marker.GetText());
+	AddHeaderIfValue("prefix", prefix.GetText());
 	if (maxResults > 0) AddHeaderInt("maxresults", maxResults);
-	await SendCommandAsync(query.K(), 1, "");
+	await SendCommandAsync(query.GetText(), 1, "");
 	// With AccumulatePages, results are appended across pages. An empty marker means the first
 	// page, so the list starts fresh.
-	if (!AccumulatePages || marker.W() == 0)
+	if (!AccumulatePages || marker.Length() == 0)
 		entries.Clear();
-	ParseEntries(shareName.K(), file.K());
+	ParseEntries(shareName.GetText(), file.GetText());
 	hasNext = await C("/EnumerationResults/NextMarker", marker);
 	// With no NextMarker in the response, the marker is cleared so the next call starts from the
 	// beginning.
-	if (!hasNext) marker.D();
+	if (!hasNext) marker.Clear();
 }
  public async System.Threading.Tasks.Task ListSharesAsync()  {
 	TextBuffer2 query;
@@ -563,16 +563,16 @@ namespace CloudStorage {
 	query = new TextBuffer2();
 	BuildUrl("", "", query);
 	AddHeader("comp", "list");
-	AddHeaderIfValue("marker", nextMarker.K());
-	AddHeaderIfValue("prefix", prefix.K());
+	AddHeaderIfValue("marker", nextMarker.GetText());
+	AddHeaderIfValue("prefix", prefix.GetText());
 	if (maxResults > 0) AddHeaderInt("maxresults", maxResults);
-	await SendCommandAsync(query.K(), 1, "");
-	if (!AccumulatePages || nextMarker.W() == 0)
+	await SendCommandAsync(query.GetText(), 1, "");
+	if (!AccumulatePages || nextMarker.Length() == 0)
 		shares.Clear();
 	ParseShares();
 	hasNext = await C("/EnumerationResults/NextMarker", nextMarker);
 	// Clearing nextMarker on the last page makes a following call restart the share listing.
-	if (!hasNext) nextMarker.D();
+	if (!hasNext) nextMarker.Clear();
 }
  public async System.Threading.Tasks.Task WriteFileAsync(string filePath, long writeOffset)  {
 	TextBuffer2 query;
@@ -581,8 +581,8 @@ namespace CloudStorage {
 	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
 	if (writeOffset < 0) throw new ApiException(202, "WriteOffset must be greater than or equal to 0.");
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), filePath, query);
-	await WriteRangeAsync(query.K(), writeOffset, null);
+	BuildUrl(shareName.GetText(), filePath, query);
+	await WriteRangeAsync(query.GetText(), writeOffset, null);
 }
  public async System.Threading.Tasks.Task ResizeFileAsync(string filePath, long newSize)  {
 	TextBuffer2 query;
@@ -591,10 +591,10 @@ namespace CloudStorage {
 	ThrowIfEmpty(filePath, "FilePath must be specified when calling this method.", true);
 	if (newSize < 0) throw new ApiException(202, "NewSize must be greater than or equal to 0.");
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), filePath, query);
+	BuildUrl(shareName.GetText(), filePath, query);
 	AddHeader("comp", "properties");
 	AddRequestHeaderLong("x-ms-content-length", newSize);
-	await SendCommandAsync(query.K(), 5, "");
+	await SendCommandAsync(query.GetText(), 5, "");
 }
  public async System.Threading.Tasks.Task SetShareQuotaAsync(int quota)  {
 	TextBuffer2 query;
@@ -602,11 +602,11 @@ namespace CloudStorage {
 	CheckShare();
 	if (quota < 1) throw new ApiException(202, "Quota must be greater than or equal to 1.");
 	query = new TextBuffer2();
-	BuildUrl(shareName.K(), "", query);
+	BuildUrl(shareName.GetText(), "", query);
 	AddHeader("restype", "share");
 	AddHeader("comp", "properties");
 	AddRequestHeaderInt("x-ms-share-quota", quota);
-	await SendCommandAsync(query.K(), 5, "");
+	await SendCommandAsync(query.GetText(), 5, "");
 }
  public async System.Threading.Tasks.Task SetResourceMetadataAsync(string tag, int type)  {
 	TextBuffer2 address, query;
@@ -617,17 +617,17 @@ namespace CloudStorage {
 	if (type < 2 && (((object)tag == null || ((CharsetHolder)this).W(tag) == 0))) {
 		query = new TextBuffer2();
 		query.I("Path must be specified when calling this method with a ResourceType of %d.", type);
-		throw new ApiException(604, query.K());
+		throw new ApiException(604, query.GetText());
 	}
 	address = new TextBuffer2();
-	BuildUrl(shareName.K(), type < 2 ? tag : "", address);
+	BuildUrl(shareName.GetText(), type < 2 ? tag : "", address);
 	AddMetadataHeaders();
 	AddHeader("comp", "metadata");
 	if (type == 1)
 		AddHeader("restype", "directory");
 	else if (type == 2)
 		AddHeader("restype", "share");
-	await SendCommandAsync(address.K(), 5, "");
+	await SendCommandAsync(address.GetText(), 5, "");
 }
  /// <summary>
  /// Uploads the current content as a new file at the normalized path and returns that path.
@@ -639,9 +639,9 @@ namespace CloudStorage {
 	ThrowIfEmpty(filePath,"NewFilePath must be specified when calling this method.", true);
 	address = new TextBuffer2();
 	NormalizePath(filePath, address);
-	await UploadFileAsync(address.K());
+	await UploadFileAsync(address.GetText());
 	ExtraBuffer.eG(address);
-	return ExtraBuffer.K();
+	return ExtraBuffer.GetText();
 }
  private void AddMetadataHeaders()  {
 	// A name already starting with "x-ms-meta-" is sent as is. Otherwise the prefix is added, so
@@ -650,31 +650,31 @@ namespace CloudStorage {
 	TextBuffer2 name = new TextBuffer2();
 	for (int i = 0; i < metadata.Count; i++) {
 		item = (HeaderEntry)metadata[i];
-		name.S(item.v());
+		name.Set(item.v());
 		if (!name.eQ("x-ms-meta-")) {
-			name.S("x-ms-meta-");
-			name.v(item.v());
+			name.Set("x-ms-meta-");
+			name.Append(item.v());
 		}
-		AddRequestHeader(name.K(), item.D());
+		AddRequestHeader(name.GetText(), item.D());
 	}
 }
  private void BuildUrl(string share, string path, TextBuffer2 url)  {
-	url.S(useHttps ? "https://" : "http://");
-	url.v(accountName.K());
-	url.v(".file");
-	url.v(endpointSuffix.K());
-	url.r('/');
+	url.Set(useHttps ? "https://" : "http://");
+	url.Append(accountName.GetText());
+	url.Append(".file");
+	url.Append(endpointSuffix.GetText());
+	url.Append('/');
 	if (base.W(share) > 0) {
-		url.v(share);
+		url.Append(share);
 		if (base.W(path) > 0) {
 			// Insert a separator only when the path does not already begin with "/", so "a" and
 			// "/a" give the same URL.
 			if (l("/", path, 1) != 0) {
-				url.r('/');
+				url.Append('/');
 			}
 			SharedKeySigner.C(path, url);
-			if (url.ee("/")) {
-				url.n(0, url.W() - 1);
+			if (url.EndsWith("/")) {
+				url.n(0, url.Length() - 1);
 			}
 		}
 	}
@@ -685,13 +685,13 @@ namespace CloudStorage {
  /// "dir/sub/" becomes "/dir/sub".
  /// </summary>
  private void NormalizePath(string path, TextBuffer2 result)  {
-	result.D();
+	result.Clear();
 	if (l("/", path, 1) != 0) {
-		result.r('/');
+		result.Append('/');
 	}
-	result.v(path);
-	if (result.W() > 1 && result.ee("/")) {
-		result.n(0, result.W() - 1);
+	result.Append(path);
+	if (result.Length() > 1 && result.EndsWith("/")) {
+		result.n(0, result.Length() - 1);
 	}
 }
  private async System.Threading.Tasks.Task GetPropertiesAsync(string path, int type)  {
@@ -700,12 +700,12 @@ namespace CloudStorage {
 
 	query = new TextBuffer2();
 	NormalizePath(path, ExtraBuffer);
-	BuildUrl(shareName.K(), ExtraBuffer.K(), query);
+	BuildUrl(shareName.GetText(), ExtraBuffer.GetText(), query);
 	if (type == 1)
 		AddHeader("restype", "directory");
 	entry = new FileEntry();
-	await SendCommandAsync(query.K(), 3, "");
-	FillFileEntry(shareName.K(), ExtraBuffer.K(), type, entry);
+	await SendCommandAsync(query.GetText(), 3, "");
+	FillFileEntry(shareName.GetText(), ExtraBuffer.GetText(), type, entry);
 	ReadMetadataHeaders();
 	if (type == 0)
 		ReadCopyStatus();
@@ -714,10 +714,10 @@ namespace CloudStorage {
 	FireResourceList(entry.W(), entry.l(), entry.M(), entry.S(), entry.x(), entry.Y(), entry.b());
 }
  private void ReadCopyStatus()  {
-	copyId.S(GetHeaderValue("x-ms-copy-id"));
-	copyProgress.S(GetHeaderValue("x-ms-copy-progress"));
-	copyStatus.S(GetHeaderValue("x-ms-copy-status"));
-	copyStatusDescription.S(GetHeaderValue("x-ms-copy-status-description"));
+	copyId.Set(GetHeaderValue("x-ms-copy-id"));
+	copyProgress.Set(GetHeaderValue("x-ms-copy-progress"));
+	copyStatus.Set(GetHeaderValue("x-ms-copy-status"));
+	copyStatusDescription.Set(GetHeaderValue("x-ms-copy-status-description"));
 }
  private void ReadMetadataHeaders()  {
 	metadata.Clear();
@@ -725,12 +725,12 @@ namespace CloudStorage {
 	ObjectList2 headers = tw();
 	for (int i = 0; i < headers.Count; i++) {
 		MetadataEntry header = (MetadataEntry)headers[i];
-		name.S(header.J());
+		name.Set(header.J());
 		if (name.eQ("x-ms-meta-")) {
 			// Strip the 10-character "x-ms-meta-" prefix so stored names match what
 			// AddMetadataEntry accepts.
 			name.C(10);
-			AddMetadataEntry(name.K(), header.p());
+			AddMetadataEntry(name.GetText(), header.p());
 		}
 	}
 }
@@ -740,15 +740,15 @@ namespace CloudStorage {
 	entry.Y(GetHeaderValue("Content-Type"));
 	entry.M(GetHeaderValue("ETag"));
 	entry.b(GetHeaderValue("Last-Modified"));
-	value.S(path);
+	value.Set(path);
 	// When the path has no "/", el returns -1 and the whole path is kept as the name.
 	value.C(value.el('/') + 1);
-	entry.I(value.K());
+	entry.I(value.GetText());
 	entry.x(path);
 	entry.S(share);
-	value.S(GetHeaderValue("Content-Length"));
+	value.Set(GetHeaderValue("Content-Length"));
 	// A missing Content-Length is recorded as 0 rather than parsed.
-	entry.g(value.W() > 0 ? value.a() : 0L);
+	entry.g(value.Length() > 0 ? value.a() : 0L);
 	entry.e(type);
 }
  private void ParseEntries(string share, string directory)  {
@@ -760,13 +760,13 @@ namespace CloudStorage {
 		H("/EnumerationResults/Entries", i);
 		// Any entry kind other than "File" is treated as a directory (1).
 		type = ((CharsetHolder)this).C("File", q()) == 0 ? 0 : 1;
-		path.S(directory);
-		path.r('/');
+		path.Set(directory);
+		path.Append('/');
 		U("/EnumerationResults/Entries", i, "/Name");
-		path.v(I());
+		path.Append(I());
 		FileEntry entry = new FileEntry();
 		entry.I(I());
-		entry.x(path.K());
+		entry.x(path.GetText());
 		entry.S(share);
 		entry.e(type);
 		if (type == 0) {
@@ -782,7 +782,7 @@ namespace CloudStorage {
 	entry.C(GetHeaderValue("ETag"));
 	entry.l(GetHeaderValue("Last-Modified"));
 	entry.v(share);
-	value.S(GetHeaderValue("x-ms-share-quota"));
+	value.Set(GetHeaderValue("x-ms-share-quota"));
 	entry.I(value.o());
 }
  private void ParseShares()  {
@@ -815,11 +815,11 @@ namespace CloudStorage {
 	last += offset;
 	AddHeader("comp","range");
 	AddRequestHeader("x-ms-write","update");
-	headerValue.S("bytes=");
-	headerValue.J(offset);
-	headerValue.r('-');
-	headerValue.J(last);
-	AddRequestHeader("x-ms-range",headerValue.K());
+	headerValue.Set("bytes=");
+	headerValue.Append(offset);
+	headerValue.Append('-');
+	headerValue.Append(last);
+	AddRequestHeader("x-ms-range",headerValue.GetText());
 	try {
 		BeginNestedProgress(count);
 		if (source == null) {
@@ -854,9 +854,9 @@ namespace CloudStorage {
 	// temporary file. The upload length becomes that file's size, not the original content length.
 	if ((contentLength > 0 || UploadStream != null) && IsEncryptionConfigured()) {
 		GenerateTempPath(headerValue);
-		await ProcessFileAsync(headerValue.K(), true, contentBytes, UploadStream);
+		await ProcessFileAsync(headerValue.GetText(), true, contentBytes, UploadStream);
 		sharedKey = true;
-		contentLength = GetFileSize(headerValue.K());
+		contentLength = GetFileSize(headerValue.GetText());
 	}
 	try {
 		LogRequestResponse = true;
@@ -865,26 +865,26 @@ namespace CloudStorage {
 		ClearLogs();
 		if (StartByte == 0)
 			await CreateFileAsync(url, contentLength);
-		BuildUrl(shareName.K(), url, uploadUrl);
-		await TransferFileAsync(contentLength, contentBytes, headerValue.K());
+		BuildUrl(shareName.GetText(), url, uploadUrl);
+		await TransferFileAsync(contentLength, contentBytes, headerValue.GetText());
 	}
 	finally {
 		LogRequestResponse = false;
 		// The temporary file exists only when the encryption branch ran, so it is deleted only
 		// then.
-		if (sharedKey) DeleteFileQuietly(headerValue.K());
+		if (sharedKey) DeleteFileQuietly(headerValue.GetText());
 		ResetRequestState();
 	}
 }
  private void CheckShare()  {
-	if (shareName.W() == 0) throw new ApiException(604, "Share must be set before calling this method.");
+	if (shareName.Length() == 0) throw new ApiException(604, "Share must be set before calling this method.");
 }
  /// <summary>
  /// Called once per fragment of an upload. StartByte is the write offset and advances by the
  /// fragment length after each write, so fragments must arrive in file order.
  /// </summary>
  protected internal override async System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 small, long offset)  {
-	await WriteRangeAsync(uploadUrl.K(), StartByte, small);
+	await WriteRangeAsync(uploadUrl.GetText(), StartByte, small);
 	StartByte += small.r();
 }
  protected internal override async System.Threading.Tasks.Task SendChunkAsync(string url, int dimension, byte[] buffer, int bytes, bool position)  {
@@ -899,9 +899,9 @@ namespace CloudStorage {
 		AddDefaultHeaders();
 		if (bytes > 0)
 			signer.n(bytes);
-		SignRequest(dimension, u.K());
+		SignRequest(dimension, u.GetText());
 		ApplyRequestHeaders();
-		base.LW(u.K());
+		base.LW(u.GetText());
 		x(buffer,0,bytes);
 		await SendWithRetryAsync(dimension, position);
 	}
@@ -918,7 +918,7 @@ namespace CloudStorage {
  private void AppendSharedAccessSignature(TextBuffer2 url)  {
 	if (((CharsetHolder)this).W(GetSharedAccessSignature()) > 0) {
 		TextBuffer2 copy = new TextBuffer2();
-		copy.S(GetSharedAccessSignature());
+		copy.Set(GetSharedAccessSignature());
 		int pos = copy.eM('?');
 		
 		if (pos > -1) {
@@ -928,13 +928,13 @@ namespace CloudStorage {
 		pos = url.eM('?');
 		
 		if (pos == -1) {
-			url.v("?");
+			url.Append("?");
 		}
 		else {
-			url.v("&");
+			url.Append("&");
 		}
 		
-		url.v(copy.K());
+		url.Append(copy.GetText());
 	}
 }
  /// <summary>
@@ -972,7 +972,7 @@ namespace CloudStorage {
 	TextBuffer2 tempMetaData;
 
 	builder = url;
-	builder.S(tag);
+	builder.Set(tag);
 	builder.x();
 	for (i = 0; i < queryParams.Count; i++) {
 		entry = (QueryParam)queryParams[i];
@@ -987,26 +987,26 @@ namespace CloudStorage {
 		tempMetaData = new TextBuffer2();
 		i2 = 0;
 		while (i2 < collection.U()) {
-			pair.S(collection.U(i2));
+			pair.Set(collection.U(i2));
 			i3 = pair.eM('=');
 			// i3 >= length-1 means "=" is the last character, so the value is empty.
-			if (i3 < 0 || i3 >= pair.W() - 1) {
-				tempMetaData.D();
-				AddHeader(pair.K(), tempMetaData.K());
+			if (i3 < 0 || i3 >= pair.Length() - 1) {
+				tempMetaData.Clear();
+				AddHeader(pair.GetText(), tempMetaData.GetText());
 			} else if (i3 > 0) {
-				tempMetaData.S(pair.ek(i3 + 1));
+				tempMetaData.Set(pair.ek(i3 + 1));
 				tempMetaData.T();
 				pair.n(0, i3);
-				AddHeader(pair.K(), tempMetaData.K());
+				AddHeader(pair.GetText(), tempMetaData.GetText());
 			}
 			i2 = i2 + 1;
 		}
 	}
 	for (i3 = 0; (i3) < (AdditionalHeaders.Count); i3++) {
 		entry = (QueryParam)AdditionalHeaders[i3];
-		builder.r(i3 > 0 ? '&' : '?');
+		builder.Append(i3 > 0 ? '&' : '?');
 		builder.eO(entry.x());
-		builder.r('=');
+		builder.Append('=');
 		builder.eO(entry.I());
 	}
 }
@@ -1021,24 +1021,24 @@ namespace CloudStorage {
 	h = new TextBuffer2();
 	AddRequestHeader("x-ms-version","2018-03-28");
 	reader = new HeaderParser2();
-	reader.C(rawHeaders.K(), "\r\n");
+	reader.C(rawHeaders.GetText(), "\r\n");
 	reader.M(true);
 	while (reader.o()) {
-		h.S(reader.e());
+		h.Set(reader.e());
 		int p = h.eM(':');
 		if (!(p < 0)) {
 			pair = new Header();
-			pair.C(h.K(),p);
+			pair.C(h.GetText(),p);
 			h.eX(p+1);
 			h.x();
-			pair.e(h.K());
+			pair.e(h.GetText());
 			ico.Add(pair);
 		}
 		else
 			if (pair != null) {
 				h.x();
 				pair.l(" ");
-				pair.l(h.K());
+				pair.l(h.GetText());
 			}
 	}
 }
@@ -1048,9 +1048,9 @@ namespace CloudStorage {
 	method = new TextBuffer2();
 	sign = new TextBuffer2();
 	WriteHttpMethod(type, method);
-	signer.R(accountName.K(),accessKey.K());
-	signer.W(method.K(), path, AdditionalHeaders, ico, sign);
-	GB(sign.K());
+	signer.R(accountName.GetText(),accessKey.GetText());
+	signer.W(method.GetText(), path, AdditionalHeaders, ico, sign);
+	GB(sign.GetText());
 }
  private void ApplyRequestHeaders()  {
 	TextBuffer2 headers;
@@ -1059,12 +1059,12 @@ namespace CloudStorage {
 	headers = new TextBuffer2();
 	for (i = 0; (i) < (ico.Count); i++) {
 		entry = (QueryParam)ico[i];
-		headers.v(entry.x());
-		headers.v(": ");
-		headers.v(entry.I());
-		headers.v("\r\n");
+		headers.Append(entry.x());
+		headers.Append(": ");
+		headers.Append(entry.I());
+		headers.Append("\r\n");
 	}
-	base.SetOtherHeaders(headers.K());
+	base.SetOtherHeaders(headers.GetText());
 }
  protected internal override void ResetRequestState()  {
 	base.ResetRequestState();
@@ -1086,15 +1086,15 @@ namespace CloudStorage {
 	error = new TextBuffer2();
 	try {
 		error.I("Server Error [%s]: ", value);
-		error.v(LO(te()));
+		error.Append(LO(te()));
 	}
 	catch (Exception) {
 	}
-	if (error.W() == 0) return;
-	if (error.eJ("AuthenticationFailed")) {
-		throw new ApiException(603,error.K());
+	if (error.Length() == 0) return;
+	if (error.Contains("AuthenticationFailed")) {
+		throw new ApiException(603,error.GetText());
 	}
-	throw new ApiException(600,error.K());
+	throw new ApiException(600,error.GetText());
 }
  protected internal override async System.Threading.Tasks.Task ReportErrorAsync(TextBuffer2 message)  {
 	TextBuffer2 small;
@@ -1102,33 +1102,33 @@ namespace CloudStorage {
 	small = new TextBuffer2();
 	r();
 	try {
-		iev.p(message.K());
+		iev.p(message.GetText());
 		await iev.b();
 		U("/Error/Code");
 		small.I("Server Error [%s]", I());
 		if (await T("/Error/Message")) {
-			small.v(": ");
-			small.v(I());
+			small.Append(": ");
+			small.Append(I());
 		}
 		if (await T("/Error/Reason")) {
-			small.v(" (Reason: ");
-			small.v(I());
-			small.r(')');
+			small.Append(" (Reason: ");
+			small.Append(I());
+			small.Append(')');
 		}
 		if (await T("/Error/HeaderName")) {
-			small.v(" (HeaderName: ");
-			small.v(I());
-			small.r(')');
+			small.Append(" (HeaderName: ");
+			small.Append(I());
+			small.Append(')');
 		}
 	}
 	catch (Exception) {
 		// If the error body cannot be parsed, the raw message text is used instead.
-		small.n(message.r());
+		small.Append(message.GetText());
 	}
-	if (small.eJ("AuthenticationFailed")) {
-		throw new ApiException(603,small.K());
+	if (small.Contains("AuthenticationFailed")) {
+		throw new ApiException(603,small.GetText());
 	}
-	throw new ApiException(600,small.K());
+	throw new ApiException(600,small.GetText());
 }
  public void FireResourceList(string name,string lastModified,string size,int type,string eTag,long length,string copyStatus)  {
 	if (eventSink != null)

@@ -37,27 +37,27 @@ namespace CloudStorage
 			parts.Clear();
 			vaults.Clear();
 			notificationConfig.K();
-			requestId.D();
+			requestId.Clear();
 			requestData.l();
-			responseText.D();
-			vaultMarker.D();
-			jobMarker.D();
-			partMarker.D();
-			uploadMarker.D();
-			archiveId.D();
-			snsTopic.D();
-			vaultName.D();
-			archiveDescription.D();
-			treeHash.D();
-			uploadId.D();
-			jobId.D();
-			retrievalByteRange.D();
-			outputByteRange.D();
-			jobDescription.D();
-			locationUri.D();
-			otherHeaders.D();
-			accessKey.D();
-			secretKey.D();
+			responseText.Clear();
+			vaultMarker.Clear();
+			jobMarker.Clear();
+			partMarker.Clear();
+			uploadMarker.Clear();
+			archiveId.Clear();
+			snsTopic.Clear();
+			vaultName.Clear();
+			archiveDescription.Clear();
+			treeHash.Clear();
+			uploadId.Clear();
+			jobId.Clear();
+			retrievalByteRange.Clear();
+			outputByteRange.Clear();
+			jobDescription.Clear();
+			locationUri.Clear();
+			otherHeaders.Clear();
+			accessKey.Clear();
+			secretKey.Clear();
 			SetRegion("us-east-1");
 			mB(64000);
 			iS(1);
@@ -67,11 +67,11 @@ namespace CloudStorage
 		// public methods
 		public string GetStartByte()
 		{
-			return accessKey.K();
+			return accessKey.GetText();
 		}
 		public void SetLocalFile(string value)
 		{
-			accessKey.S(value);
+			accessKey.Set(value);
 			accessKey.x();
 		}
 		public byte[] GetAutoClose()
@@ -84,21 +84,21 @@ namespace CloudStorage
 		}
 		public string GetUrl()
 		{
-			return url.K();
+			return url.GetText();
 		}
 		public void SetEncryptionKey(string value)
 		{
-			url.S(value);
+			url.Set(value);
 			url.I();
 			// A trailing slash is removed so appended paths do not produce a double slash.
-			if (url.ee("/")) 
+			if (url.EndsWith("/")) 
 			{
-				url.n(0, url.W() - 1);
+				url.n(0, url.Length() - 1);
 			}
 		}
 		public byte[] GetEncryptionAlgorithm()
 		{
-			return StringUtil2.Vu(responseText.K());
+			return StringUtil2.Vu(responseText.GetText());
 		}
 		public ObjectList2 GetRequestPath()
 		{
@@ -106,19 +106,19 @@ namespace CloudStorage
 		}
 		public string GetJobMarker()
 		{
-			return jobMarker.K();
+			return jobMarker.GetText();
 		}
 		public void SetJobMarker(string value)
 		{
-			jobMarker.S(value);
+			jobMarker.Set(value);
 		}
 		public string GetEncryptionKdf()
 		{
-			return uploadMarker.K();
+			return uploadMarker.GetText();
 		}
 		public void SetUploadMarker(string value)
 		{
-			uploadMarker.S(value);
+			uploadMarker.Set(value);
 		}
 		public ObjectList2 GetLocalFilePath()
 		{
@@ -134,19 +134,19 @@ namespace CloudStorage
 		}
 		public string GetProgressStep()
 		{
-			return otherHeaders.K();
+			return otherHeaders.GetText();
 		}
 		public void SetOtherHeaders(string value)
 		{
-			otherHeaders.S(value);
+			otherHeaders.Set(value);
 		}
 		public string GetPartMarker()
 		{
-			return partMarker.K();
+			return partMarker.GetText();
 		}
 		public void SetPartMarker(string value)
 		{
-			partMarker.S(value);
+			partMarker.Set(value);
 		}
 		public ObjectList2 GetVaultListValue()
 		{
@@ -154,32 +154,32 @@ namespace CloudStorage
 		}
 		public string ThrowIfInterrupted()
 		{
-			return region.K();
+			return region.GetText();
 		}
 		public void SetRegion(string value)
 		{
-			region.S(value);
+			region.Set(value);
 			// Region names are lowered before matching, so "EU" and "eu" both select eu-west-1; an
 			// empty value selects us-east-1.
 			region.Y();
-			if (region.W() == 0)
+			if (region.Length() == 0)
 			{
-				region.S("us-east-1");
+				region.Set("us-east-1");
 			}
 			else if (region.Z("eu"))
 			{
-				region.S("eu-west-1");
+				region.Set("eu-west-1");
 			}
 			// The endpoint URL is rebuilt from region and scheme each time either changes.
 			UpdateUrl();
 		}
 		public string GetAccountId()
 		{
-			return secretKey.K();
+			return secretKey.GetText();
 		}
 		public void SetAccountId(string value)
 		{
-			secretKey.S(value);
+			secretKey.Set(value);
 			secretKey.x();
 		}
 		public bool GetUseHttps()
@@ -197,11 +197,11 @@ namespace CloudStorage
 		}
 		public string GetVaultMarker()
 		{
-			return vaultMarker.K();
+			return vaultMarker.GetText();
 		}
 		public void SetVaultMarker(string value)
 		{
-			vaultMarker.S(value);
+			vaultMarker.Set(value);
 		}
 
 		// TransferBase class override methods
@@ -218,11 +218,11 @@ namespace CloudStorage
 			string result;
 			if (request.H("RequestId") && request.a())
 			{
-				result = requestId.K();
+				result = requestId.GetText();
 			}
 			else if (request.H("LocationURI") && request.a())
 			{
-				result = locationUri.K();
+				result = locationUri.GetText();
 			}
 			else if (request.H("IsVaultPaged") && request.a())
 			{
@@ -292,11 +292,11 @@ namespace CloudStorage
 			{
 				if (request.a())
 				{
-					result = retrievalByteRange.K();
+					result = retrievalByteRange.GetText();
 				}
 				else
 				{
-					retrievalByteRange.S(request.U());
+					retrievalByteRange.Set(request.U());
 					result = "";
 				}
 			}
@@ -304,11 +304,11 @@ namespace CloudStorage
 			{
 				if (request.a())
 				{
-					result = outputByteRange.K();
+					result = outputByteRange.GetText();
 				}
 				else
 				{
-					outputByteRange.S(request.U());
+					outputByteRange.Set(request.U());
 					result = "";
 				}
 			}
@@ -316,11 +316,11 @@ namespace CloudStorage
 			{
 				if (request.a())
 				{
-					result = jobDescription.K();
+					result = jobDescription.GetText();
 				}
 				else
 				{
-					jobDescription.S(request.U());
+					jobDescription.Set(request.U());
 					result = "";
 				}
 			}
@@ -425,8 +425,8 @@ namespace CloudStorage
 		public async System.Threading.Tasks.Task AbortMultipartUpload(string vault, string upload)
 		{
 			operation = 16;
-			vaultName.S(vault);
-			uploadId.S(upload);
+			vaultName.Set(vault);
+			uploadId.Set(upload);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
@@ -434,12 +434,12 @@ namespace CloudStorage
 		{
 			string result = "";
 			operation = 15;
-			vaultName.S(vault);
-			uploadId.S(upload);
+			vaultName.Set(vault);
+			uploadId.Set(upload);
 			ValidateVaultName(vault);
 			CollectPartHashes();
 			await SendRequestAsync();
-			result = archiveId.K();
+			result = archiveId.GetText();
 			return result;
 		}
 		public async System.Threading.Tasks.Task<string> InitiateJob(string vault, int type, string archive, string topic)
@@ -447,56 +447,56 @@ namespace CloudStorage
 			string result = "";
 			operation = 10;
 			jobType = type;
-			vaultName.S(vault);
-			archiveId.S(archive);
-			snsTopic.S(topic);
+			vaultName.Set(vault);
+			archiveId.Set(archive);
+			snsTopic.Set(topic);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
-			result = jobId.K();
+			result = jobId.GetText();
 			return result;
 		}
 		public async System.Threading.Tasks.Task RemoveVaultRequest(string vault)
 		{
 			operation = 1;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task StartAsyncList(string vault, string archive)
 		{
 			operation = 9;
-			vaultName.S(vault);
-			archiveId.S(archive);
+			vaultName.Set(vault);
+			archiveId.Set(archive);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task AddIntQueryParameter(string vault)
 		{
 			operation = 7;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task LoadVaultMetadata(string vault)
 		{
 			operation = 2;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task StartAsyncDelete(string vault, string job)
 		{
 			operation = 11;
-			vaultName.S(vault);
-			jobId.S(job);
+			vaultName.Set(vault);
+			jobId.Set(job);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task GetJobOutput(string vault, string job)
 		{
 			operation = 12;
-			vaultName.S(vault);
-			jobId.S(job);
+			vaultName.Set(vault);
+			jobId.Set(job);
 			ValidateVaultName(vault);
 			// Output is streamed to a file or stream when one is configured, and the transfer is
 			// always finished even if the request fails.
@@ -511,22 +511,22 @@ namespace CloudStorage
 				FinishTransfer();
 			}
 			TextBuffer2 contentType = new TextBuffer2();
-			contentType.S(GetHeaderValue("Content-Type"));
+			contentType.Set(GetHeaderValue("Content-Type"));
 			// Anything other than an octet-stream reply, such as JSON inventory, is kept as text
 			// rather than bytes.
-			bool isText = !contentType.eJ("application/octet-stream");
+			bool isText = !contentType.Contains("application/octet-stream");
 			if (!isText)
 			{
-				treeHash.S(GetHeaderValue("x-amz-sha256-tree-hash"));
+				treeHash.Set(GetHeaderValue("x-amz-sha256-tree-hash"));
 			}
-			if (DownloadTempFile.W() == 0 && DownloadStream == null)
+			if (DownloadTempFile.Length() == 0 && DownloadStream == null)
 			{
 				if (LocalFileStore.uz() > 0)
 				{
 					CreateLocalFile();
 					if (isText)
 					{
-						responseText.D();
+						responseText.Clear();
 					}
 					else
 					{
@@ -534,49 +534,49 @@ namespace CloudStorage
 					}
 				}
 			}
-			if (DownloadTempFile.W() > 0)
+			if (DownloadTempFile.Length() > 0)
 			{
 				requestData.l();
-				responseText.D();
+				responseText.Clear();
 				// The downloaded temporary file is read back into the data buffer and then
 				// deleted.
-				await ProcessFileAsync(DownloadTempFile.K(), false, requestData, null);
-				DeleteFileQuietly(DownloadTempFile.K());
-				DownloadTempFile.D();
+				await ProcessFileAsync(DownloadTempFile.GetText(), false, requestData, null);
+				DeleteFileQuietly(DownloadTempFile.GetText());
+				DownloadTempFile.Clear();
 			}
 		}
 		public async System.Threading.Tasks.Task AddQueryParameter(string vault)
 		{
 			operation = 6;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task AddStringQueryParam(string vault)
 		{
 			operation = 3;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task DeleteVaultJob(string vault)
 		{
 			operation = 13;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task SetJobOptions(string vault)
 		{
 			operation = 18;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 		public async System.Threading.Tasks.Task StartAsyncUpload(string vault, string upload)
 		{
 			operation = 17;
-			vaultName.S(vault);
-			uploadId.S(upload);
+			vaultName.Set(vault);
+			uploadId.Set(upload);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
@@ -588,7 +588,7 @@ namespace CloudStorage
 		public async System.Threading.Tasks.Task CheckDeleteStatus(string vault)
 		{
 			operation = 5;
-			vaultName.S(vault);
+			vaultName.Set(vault);
 			ValidateVaultName(vault);
 			// Setting the notification configuration requires the topic to begin with
 			// "arn:aws:sns", compared after lowering.
@@ -603,22 +603,22 @@ namespace CloudStorage
 			// Starting a multipart upload resets the running size and part hashes that later
 			// UploadPart calls fill.
 			partHashes.Y();
-			vaultName.S(vault);
-			archiveDescription.S(description);
+			vaultName.Set(vault);
+			archiveDescription.Set(description);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
-			result = uploadId.K();
+			result = uploadId.GetText();
 			return result;
 		}
 		public async System.Threading.Tasks.Task<string> UploadArchive(string vault, string description)
 		{
 			string result = "";
 			operation = 8;
-			vaultName.S(vault);
-			archiveDescription.S(description);
+			vaultName.Set(vault);
+			archiveDescription.Set(description);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
-			result = archiveId.K();
+			result = archiveId.GetText();
 			return result;
 		}
 		public async System.Threading.Tasks.Task UploadPart(string vault, string upload, int number)
@@ -631,24 +631,24 @@ namespace CloudStorage
 			}
 			operation = 19;
 			partNumber = number;
-			vaultName.S(vault);
-			uploadId.S(upload);
+			vaultName.Set(vault);
+			uploadId.Set(upload);
 			ValidateVaultName(vault);
 			await SendRequestAsync();
 		}
 
 		private string EncodePathSegment(string value)
 		{
-			ExtraBuffer.D();
+			ExtraBuffer.Clear();
 			SignatureBuilder.W(value, ExtraBuffer);
-			return ExtraBuffer.K();
+			return ExtraBuffer.GetText();
 		}
 		private void ComputeArchiveTreeHash(TextBuffer2 result)
 		{
 			TextBuffer2 hashes = new TextBuffer2();
 			for (int index = 0; index < partHashes.U(); index++)
 			{
-				hashes.v(partHashes.U(index), partHashes.r(index));
+				hashes.Append(partHashes.U(index), partHashes.r(index));
 			}
 			CombineTreeHashes(hashes, result, true);
 		}
@@ -660,17 +660,17 @@ namespace CloudStorage
 			// Leaf chunks are 1 MiB; a 2.5 MiB body gives three leaf hashes, the last one over 0.5
 			// MiB.
 			int chunkSize = 1024 * 1024;
-			remaining.a(data.K(), data.W());
+			remaining.a(data.GetText(), data.Length());
 			// An empty body yields no leaf hashes, so the combined result is empty.
-			while (remaining.W() > 0)
+			while (remaining.Length() > 0)
 			{
-				int length = remaining.W() > chunkSize ? chunkSize : remaining.W();
-				chunk.a(remaining.K(), length);
+				int length = remaining.Length() > chunkSize ? chunkSize : remaining.Length();
+				chunk.a(remaining.GetText(), length);
 				SignatureBuilder.r(chunk, result);
-				hashes.v(result.K(), result.W());
-				if (length == remaining.W())
+				hashes.Append(result.GetText(), result.Length());
+				if (length == remaining.Length())
 				{
-					remaining.D();
+					remaining.Clear();
 				}
 				else
 				{
@@ -690,22 +690,22 @@ namespace CloudStorage
 			TextBuffer2 level = new TextBuffer2();
 			TextBuffer2 next = new TextBuffer2();
 			TextBuffer2 pair = new TextBuffer2();
-			result.D();
-			next.a(hashes.K(), hashes.W());
+			result.Clear();
+			next.a(hashes.GetText(), hashes.Length());
 			// With five leaf hashes the levels hold 5, then 3 (two pairs plus the carried leaf),
 			// then 2, then 1 hash.
-			while (next.W() > HashLength)
+			while (next.Length() > HashLength)
 			{
-				level.a(next.K(), next.W());
-				next.D();
-				while (!(level.W() < PairLength))
+				level.a(next.GetText(), next.Length());
+				next.Clear();
+				while (!(level.Length() < PairLength))
 				{
-					pair.a(level.K(), PairLength);
+					pair.a(level.GetText(), PairLength);
 					SignatureBuilder.r(pair, result);
-					next.v(result.K(), result.W());
-					if (PairLength == level.W())
+					next.Append(result.GetText(), result.Length());
+					if (PairLength == level.Length())
 					{
-						level.D();
+						level.Clear();
 					}
 					else
 					{
@@ -714,7 +714,7 @@ namespace CloudStorage
 				}
 				// Whatever is left in level here is the unpaired hash, or nothing when the count
 				// was even.
-				next.v(level.K(), level.W());
+				next.Append(level.GetText(), level.Length());
 			}
 			if (hexEncode)
 			{
@@ -722,7 +722,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				result.a(next.K(), next.W());
+				result.a(next.GetText(), next.Length());
 			}
 		}
 		/// <summary>
@@ -741,17 +741,17 @@ namespace CloudStorage
 				TextBuffer2 hash = new TextBuffer2();
 				TextBuffer2 hexHash = new TextBuffer2();
 				archiveSize += part.Y();
-				hexHash.S(part.T());
+				hexHash.Set(part.T());
 				// Part hashes arrive as hex and are turned back into raw bytes before being
 				// combined.
 				SignatureBuilder.U(hexHash, hash);
-				partHashes.C(hash.K(), hash.W());
+				partHashes.C(hash.GetText(), hash.Length());
 			}
 		}
 		private void CheckSnsTopic()
 		{
 			TextBuffer2 topic = new TextBuffer2();
-			topic.S(notificationConfig.r());
+			topic.Set(notificationConfig.r());
 			topic.Y();
 			if (!topic.eQ("arn:aws:sns"))
 			{
@@ -767,8 +767,8 @@ namespace CloudStorage
 				throw new ApiException(202, "Vault name is too long (must be <= 255).");
 
 			TextBuffer2 buffer = new TextBuffer2();
-			buffer.S(name);
-			for (int index = 0; index < buffer.W(); index++)
+			buffer.Set(name);
+			for (int index = 0; index < buffer.Length(); index++)
 			{
 				char ch = buffer.eb(index);
 				bool isDigit = ch >= 48 && ch <= 57;
@@ -783,10 +783,10 @@ namespace CloudStorage
 					if (!isDigit && !isLetter)
 					{
 						TextBuffer2 message = new TextBuffer2();
-						message.v("Invalid character '");
-						message.r(ch);
-						message.v("' present in vault name.");
-						throw new ApiException(202, message.K());
+						message.Append("Invalid character '");
+						message.Append(ch);
+						message.Append("' present in vault name.");
+						throw new ApiException(202, message.GetText());
 					}
 					break;
 				}
@@ -795,19 +795,19 @@ namespace CloudStorage
 		private void UpdateUrl()
 		{
 			TextBuffer2 address = new TextBuffer2();
-			address.S("http");
+			address.Set("http");
 			if (useHttps)
 			{
-				address.r('s');
+				address.Append('s');
 			}
-			address.v("://glacier.");
-			if (region.W() == 0)
+			address.Append("://glacier.");
+			if (region.Length() == 0)
 			{
-				region.S("us-east-1");
+				region.Set("us-east-1");
 			}
-			address.v(region.K());
-			address.v(".amazonaws.com");
-			SetEncryptionKey(address.K());
+			address.Append(region.GetText());
+			address.Append(".amazonaws.com");
+			SetEncryptionKey(address.GetText());
 		}
 		private string GetCompletionFilterValue()
 		{
@@ -866,10 +866,10 @@ namespace CloudStorage
 		private int ParseEvents(string value)
 		{
 			TextBuffer2 events = new TextBuffer2();
-			events.S(value);
+			events.Set(value);
 			events.Y();
-			bool archiveCompleted = events.eJ("archiveretrievalcompleted");
-			bool inventoryCompleted = events.eJ("inventoryretrievalcompleted");
+			bool archiveCompleted = events.Contains("archiveretrievalcompleted");
+			bool inventoryCompleted = events.Contains("inventoryretrievalcompleted");
 			// Only one event named selects 1 or 2; both or neither give 0, which FormatEvents
 			// writes as both events.
 			if (archiveCompleted && !inventoryCompleted)
@@ -900,7 +900,7 @@ namespace CloudStorage
 		private long GetRangeLength(string range)
 		{
 			TextBuffer2 buffer = new TextBuffer2();
-			buffer.S(range);
+			buffer.Set(range);
 			int dash = buffer.ed("-");
 			// A dash at index 0 or missing leaves the whole text for parsing.
 			if (dash > 0) {
@@ -914,7 +914,7 @@ namespace CloudStorage
 		private long GetRangeStart(string range)
 		{
 			TextBuffer2 buffer = new TextBuffer2();
-			buffer.S(range);
+			buffer.Set(range);
 			int dash = buffer.ed("-");
 			if (dash > 0) {
 				buffer.n(0, dash);
@@ -929,19 +929,19 @@ namespace CloudStorage
 
 		public bool HasMoreJobs()
 		{
-			return jobMarker.W() > 0;
+			return jobMarker.Length() > 0;
 		}
 		public bool HasMoreUploads()
 		{
-			return uploadMarker.W() > 0;
+			return uploadMarker.Length() > 0;
 		}
 		public bool HasMoreParts()
 		{
-			return partMarker.W() > 0;
+			return partMarker.Length() > 0;
 		}
 		public bool HasMoreVaults()
 		{
-			return vaultMarker.W() > 0;
+			return vaultMarker.Length() > 0;
 		}
 
 		private void ParseJobList()
@@ -951,11 +951,11 @@ namespace CloudStorage
 			int count = GetArrayCount("/json/JobList");
 			for (int index = 0; index < count; index++)
 			{
-				path.S("/json/JobList/");
-				path.v("[");
-				path.M(index + 1);
-				path.v("]/");
-				ParseJob(path.K(), false, true);
+				path.Set("/json/JobList/");
+				path.Append("[");
+				path.AppendInt(index + 1);
+				path.Append("]/");
+				ParseJob(path.GetText(), false, true);
 			}
 		}
 		private void ParseJob(string path, bool clear, bool fireEvent)
@@ -997,21 +997,21 @@ namespace CloudStorage
 			ReadValue(path, "StatusCode", statusCode);
 			ReadValue(path, "StatusMessage", statusMessage);
 			ReadValue(path, "VaultARN", vaultArn);
-			job.SetKind(ParseJobAction(action.K()));
-			job.SetId(archive.K());
+			job.SetKind(ParseJobAction(action.GetText()));
+			job.SetId(archive.GetText());
 			job.SetTimestamp(archiveBytes.a());
-			job.SetName(archiveHash.K());
-			job.SetShared(completed.ev("true"));
-			job.SetPathLower(completionDate.K());
-			job.SetPathDisplay(creationDate.K());
+			job.SetName(archiveHash.GetText());
+			job.SetShared(completed.IsEqual("true"));
+			job.SetPathLower(completionDate.GetText());
+			job.SetPathDisplay(creationDate.GetText());
 			job.SetBytes(inventoryBytes.a());
-			job.SetContentHash(description.K());
-			job.SetRev(job_id.K());
-			job.SetClientModified(hash.K());
-			job.SetServerModified(topic.K());
-			job.SetCount(ParseStatusCode(statusCode.K()));
-			job.SetMediaInfo(statusMessage.K());
-			job.SetSharing(vaultArn.K());
+			job.SetContentHash(description.GetText());
+			job.SetRev(job_id.GetText());
+			job.SetClientModified(hash.GetText());
+			job.SetServerModified(topic.GetText());
+			job.SetCount(ParseStatusCode(statusCode.GetText()));
+			job.SetMediaInfo(statusMessage.GetText());
+			job.SetSharing(vaultArn.GetText());
 			jobs.Add(job);
 
 			if (fireEvent)
@@ -1029,20 +1029,20 @@ namespace CloudStorage
 			int count = GetArrayCount(path);
 			for (int index = 1; index <= count; index++)
 			{
-				itemPath.S(path);
-				itemPath.r('[');
-				itemPath.M(index);
-				itemPath.r(']');
-				itemPath.r('/');
-				ReadPath(itemPath.K(), result);
-				values.b(result.K());
+				itemPath.Set(path);
+				itemPath.Append('[');
+				itemPath.AppendInt(index);
+				itemPath.Append(']');
+				itemPath.Append('/');
+				ReadPath(itemPath.GetText(), result);
+				values.b(result.GetText());
 			}
 
 			TextBuffer2 joined = new TextBuffer2();
 			WriteJoinedValues(values, ",", joined);
-			result.S("[");
-			result.v(joined.K());
-			result.v("]");
+			result.Set("[");
+			result.Append(joined.GetText());
+			result.Append("]");
 		}
 		private void ParseUploadList()
 		{
@@ -1057,19 +1057,19 @@ namespace CloudStorage
 			for (int index = 0; index < count; index++)
 			{
 				UploadEntry entry = new UploadEntry();
-				path.S("/json/UploadsList/");
-				path.v("[");
-				path.M(index + 1);
-				path.v("]/");
-				ReadValue(path.K(), "ArchiveDescription", description);
-				ReadValue(path.K(), "CreationDate", creationDate);
-				ReadValue(path.K(), "MultipartUploadId", upload);
-				ReadValue(path.K(), "PartSizeInBytes", partBytes);
-				ReadValue(path.K(), "VaultARN", vaultArn);
-				entry.SetPath(description.K());
-				entry.SetTitle(creationDate.K());
-				entry.SetToken(upload.K());
-				entry.SetHint(vaultArn.K());
+				path.Set("/json/UploadsList/");
+				path.Append("[");
+				path.AppendInt(index + 1);
+				path.Append("]/");
+				ReadValue(path.GetText(), "ArchiveDescription", description);
+				ReadValue(path.GetText(), "CreationDate", creationDate);
+				ReadValue(path.GetText(), "MultipartUploadId", upload);
+				ReadValue(path.GetText(), "PartSizeInBytes", partBytes);
+				ReadValue(path.GetText(), "VaultARN", vaultArn);
+				entry.SetPath(description.GetText());
+				entry.SetTitle(creationDate.GetText());
+				entry.SetToken(upload.GetText());
+				entry.SetHint(vaultArn.GetText());
 				// Reported as whole MiB, so a part size below 1 MiB reads as 0.
 				entry.SetStatus((int)(partBytes.a() / 1024 / 1024));
 				multipartUploads.Add(entry);
@@ -1082,8 +1082,8 @@ namespace CloudStorage
 			TextBuffer2 topic = new TextBuffer2();
 			ReadPath("/json/SNSTopic", topic);
 			ReadArray("/json/Events", events);
-			notificationConfig.x(topic.K());
-			notificationConfig.I(ParseEvents(events.K()));
+			notificationConfig.x(topic.GetText());
+			notificationConfig.I(ParseEvents(events.GetText()));
 		}
 		private void ParsePartList()
 		{
@@ -1107,19 +1107,19 @@ namespace CloudStorage
 			for (int index = 0; index < count; index++)
 			{
 				PartInfo part = new PartInfo();
-				path.S("/json/Parts/");
-				path.v("[");
-				path.M(index + 1);
-				path.v("]/");
-				ReadValue(path.K(), "RangeInBytes", range);
-				ReadValue(path.K(), "SHA256TreeHash", hash);
-				part.C(description.K());
-				part.p(creationDate.K());
-				part.U(upload.K());
-				part.l(GetRangeLength(range.K()));
-				part.W(GetRangeStart(range.K()));
-				part.x(vaultArn.K());
-				part.b(hash.K());
+				path.Set("/json/Parts/");
+				path.Append("[");
+				path.AppendInt(index + 1);
+				path.Append("]/");
+				ReadValue(path.GetText(), "RangeInBytes", range);
+				ReadValue(path.GetText(), "SHA256TreeHash", hash);
+				part.C(description.GetText());
+				part.p(creationDate.GetText());
+				part.U(upload.GetText());
+				part.l(GetRangeLength(range.GetText()));
+				part.W(GetRangeStart(range.GetText()));
+				part.x(vaultArn.GetText());
+				part.b(hash.GetText());
 				parts.Add(part);
 				FirePartList(part.l(), part.v(), part.I(), part.p(), part.Y(), part.T(), part.W());
 			}
@@ -1131,11 +1131,11 @@ namespace CloudStorage
 			int count = GetArrayCount("/json/VaultList");
 			for (int index = 0; index < count; index++)
 			{
-				path.S("/json/VaultList/");
-				path.v("[");
-				path.M(index + 1);
-				path.v("]/");
-				ParseVault(path.K(), false, true);
+				path.Set("/json/VaultList/");
+				path.Append("[");
+				path.AppendInt(index + 1);
+				path.Append("]/");
+				ParseVault(path.GetText(), false, true);
 			}
 		}
 		private void ParseVault(string path, bool clear, bool fireEvent)
@@ -1157,12 +1157,12 @@ namespace CloudStorage
 			ReadValue(path, "SizeInBytes", size);
 			ReadValue(path, "VaultARN", vaultArn);
 			ReadValue(path, "VaultName", name);
-			vault.M(creationDate.K());
-			vault.b(inventoryDate.K());
+			vault.M(creationDate.GetText());
+			vault.b(inventoryDate.GetText());
 			vault.I(archiveCount.o());
 			vault.x(size.a());
-			vault.U(vaultArn.K());
-			vault.Y(name.K());
+			vault.U(vaultArn.GetText());
+			vault.Y(name.GetText());
 			vaults.Add(vault);
 
 			if (fireEvent)
@@ -1218,23 +1218,23 @@ namespace CloudStorage
 			AddRequestHeader("x-amz-glacier-version", "2012-06-01");
 			if (operation == 8)
 			{
-				AddRequestHeader("x-amz-archive-description", archiveDescription.K());
+				AddRequestHeader("x-amz-archive-description", archiveDescription.GetText());
 			}
 			else if (operation == 12)
 			{
-				if (outputByteRange.W() > 0)
+				if (outputByteRange.Length() > 0)
 				{
-					value.S("bytes=");
-					value.v(outputByteRange.K());
-					AddRequestHeader("Range", value.K());
+					value.Set("bytes=");
+					value.Append(outputByteRange.GetText());
+					AddRequestHeader("Range", value.GetText());
 				}
 			}
 			else if (operation == 14)
 			{
 				// The part size is kept in MiB and sent in bytes; the default of 1 gives 1048576.
-				value.J((long)partSize * 1024 * 1024);
-				AddRequestHeader("x-amz-archive-description", archiveDescription.K());
-				AddRequestHeader("x-amz-part-size", value.K());
+				value.Append((long)partSize * 1024 * 1024);
+				AddRequestHeader("x-amz-archive-description", archiveDescription.GetText());
+				AddRequestHeader("x-amz-part-size", value.GetText());
 			}
 			else if (operation == 19)
 			{
@@ -1243,36 +1243,36 @@ namespace CloudStorage
 			else if (operation == 15)
 			{
 				TextBuffer2 hash = new TextBuffer2();
-				value.J(archiveSize);
+				value.Append(archiveSize);
 				ComputeArchiveTreeHash(hash);
-				AddRequestHeader("x-amz-sha256-tree-hash", hash.K());
-				AddRequestHeader("x-amz-archive-size", value.K());
+				AddRequestHeader("x-amz-sha256-tree-hash", hash.GetText());
+				AddRequestHeader("x-amz-archive-size", value.GetText());
 			}
 
 			HeaderParser2 parser = new HeaderParser2();
 			Header header = null;
 			// Extra headers are given as CRLF-separated "Name: value" lines; a line without a
 			// colon is appended to the previous header with a space.
-			parser.C(otherHeaders.K(), "\r\n");
+			parser.C(otherHeaders.GetText(), "\r\n");
 			parser.M(true);
 			while (parser.o())
 			{
-				value.S(parser.e());
+				value.Set(parser.e());
 				int colon = value.eM(':');
 				if (colon >= 0)
 				{
 					header = new Header();
-					header.C(value.K(), colon);
+					header.C(value.GetText(), colon);
 					value.eX(colon + 1);
 					value.x();
-					header.e(value.K());
+					header.e(value.GetText());
 					ico.Add(header);
 				}
 				else if (header != null)
 				{
 					value.x();
 					header.l(" ");
-					header.l(value.K());
+					header.l(value.GetText());
 				}
 			}
 		}
@@ -1280,26 +1280,26 @@ namespace CloudStorage
 		{
 			switch (operation)
 			{
-			case 1: method.S("PUT"); break;
-			case 2: method.S("DELETE"); break;
-			case 3: method.S("GET"); break;
-			case 4: method.S("GET"); break;
-			case 5: method.S("PUT"); break;
-			case 6: method.S("GET"); break;
-			case 7: method.S("DELETE"); break;
-			case 8: method.S("POST"); break;
-			case 9: method.S("DELETE"); break;
-			case 10: method.S("POST"); break;
-			case 11: method.S("GET"); break;
-			case 12: method.S("GET"); break;
-			case 13: method.S("GET"); break;
-			case 14: method.S("POST"); break;
-			case 15: method.S("POST"); break;
-			case 16: method.S("DELETE"); break;
-			case 17: method.S("GET"); break;
-			case 18: method.S("GET"); break;
-			case 19: method.S("PUT"); break;
-			default: method.S("GET"); break;
+			case 1: method.Set("PUT"); break;
+			case 2: method.Set("DELETE"); break;
+			case 3: method.Set("GET"); break;
+			case 4: method.Set("GET"); break;
+			case 5: method.Set("PUT"); break;
+			case 6: method.Set("GET"); break;
+			case 7: method.Set("DELETE"); break;
+			case 8: method.Set("POST"); break;
+			case 9: method.Set("DELETE"); break;
+			case 10: method.Set("POST"); break;
+			case 11: method.Set("GET"); break;
+			case 12: method.Set("GET"); break;
+			case 13: method.Set("GET"); break;
+			case 14: method.Set("POST"); break;
+			case 15: method.Set("POST"); break;
+			case 16: method.Set("DELETE"); break;
+			case 17: method.Set("GET"); break;
+			case 18: method.Set("GET"); break;
+			case 19: method.Set("PUT"); break;
+			default: method.Set("GET"); break;
 			}
 		}
 		private void ApplyHeaders()
@@ -1309,12 +1309,12 @@ namespace CloudStorage
 			for (int index = 0; index < ico.Count; index++)
 			{
 				header = (QueryParam)ico[index];
-				headers.v(header.x());
-				headers.v(": ");
-				headers.v(header.I());
-				headers.v("\r\n");
+				headers.Append(header.x());
+				headers.Append(": ");
+				headers.Append(header.I());
+				headers.Append("\r\n");
 			}
-			base.SetOtherHeaders(headers.K());
+			base.SetOtherHeaders(headers.GetText());
 		}
 		private async System.Threading.Tasks.Task BuildRequestBodyAsync()
 		{
@@ -1324,49 +1324,49 @@ namespace CloudStorage
 			switch (operation)
 			{
 			case 5:
-				body.v("{\r\n");
-				body.v("\"SNSTopic\":\"");
-				body.v(notificationConfig.r());
-				body.v("\",\r\n\"Events\":");
-				body.v(FormatEvents(notificationConfig.D()));
-				body.v("\r\n}");
+				body.Append("{\r\n");
+				body.Append("\"SNSTopic\":\"");
+				body.Append(notificationConfig.r());
+				body.Append("\",\r\n\"Events\":");
+				body.Append(FormatEvents(notificationConfig.D()));
+				body.Append("\r\n}");
 				break;
 			case 8:
 				await UploadDataAsync(body);
 				ComputeTreeHash(body, hash, true);
-				AddRequestHeader("x-amz-sha256-tree-hash", hash.K());
+				AddRequestHeader("x-amz-sha256-tree-hash", hash.GetText());
 				break;
 			case 10:
 				if (jobType == 0)
 				{
-					body.v("{\r\n");
-					body.v("\"Type\":\"archive-retrieval\",\r\n");
-					body.v("\"ArchiveId\":\"");
-					body.v(archiveId.K());
-					body.v("\",\r\n\"Description\":\"");
-					body.v(jobDescription.K());
-					body.v("\",\r\n");
-					if (retrievalByteRange.W() > 0)
+					body.Append("{\r\n");
+					body.Append("\"Type\":\"archive-retrieval\",\r\n");
+					body.Append("\"ArchiveId\":\"");
+					body.Append(archiveId.GetText());
+					body.Append("\",\r\n\"Description\":\"");
+					body.Append(jobDescription.GetText());
+					body.Append("\",\r\n");
+					if (retrievalByteRange.Length() > 0)
 					{
-						body.v("\"RetrievalByteRange\":\"");
-						body.v(retrievalByteRange.K());
-						body.v("\",\r\n");
+						body.Append("\"RetrievalByteRange\":\"");
+						body.Append(retrievalByteRange.GetText());
+						body.Append("\",\r\n");
 					}
-					body.v("\"SNSTopic\":\"");
-					body.v(snsTopic.K());
-					body.v("\"\r\n}");
+					body.Append("\"SNSTopic\":\"");
+					body.Append(snsTopic.GetText());
+					body.Append("\"\r\n}");
 				}
 				else if (jobType == 1)
 				{
-					body.v("{\r\n");
-					body.v("\"Type\":\"inventory-retrieval\",\r\n");
-					body.v("\"Description\":\"");
-					body.v(jobDescription.K());
-					body.v("\",\r\n\"Format\":\"");
-					body.v(GetInventoryFormatValue());
-					body.v("\",\r\n\"SNSTopic\":\"");
-					body.v(snsTopic.K());
-					body.v("\"\r\n}");
+					body.Append("{\r\n");
+					body.Append("\"Type\":\"inventory-retrieval\",\r\n");
+					body.Append("\"Description\":\"");
+					body.Append(jobDescription.GetText());
+					body.Append("\",\r\n\"Format\":\"");
+					body.Append(GetInventoryFormatValue());
+					body.Append("\",\r\n\"SNSTopic\":\"");
+					body.Append(snsTopic.GetText());
+					body.Append("\"\r\n}");
 				}
 				break;
 			case 19:
@@ -1378,38 +1378,38 @@ namespace CloudStorage
 				long rangeStart = partNumber * partBytes;
 				// The range end is taken from the actual body length, so a short last part gives a
 				// shorter range rather than a full part.
-				long rangeEnd = body.W() + rangeStart - 1;
-				archiveSize = archiveSize + body.W();
+				long rangeEnd = body.Length() + rangeStart - 1;
+				archiveSize = archiveSize + body.Length();
 				ComputeTreeHash(body, partHash, false);
 				// Each part's raw (not hex) tree hash is kept so the complete call can combine
 				// them into the archive tree hash without rereading data.
-				partHashes.C(partHash.K(), partHash.W());
+				partHashes.C(partHash.GetText(), partHash.Length());
 				SignatureBuilder.I(partHash, hash);
-				AddRequestHeader("x-amz-sha256-tree-hash", hash.K());
+				AddRequestHeader("x-amz-sha256-tree-hash", hash.GetText());
 				// The partHash buffer is reused for the Content-Range text only after its raw hash
 				// has been stored and hex-encoded above.
-				partHash.S("bytes ");
-				partHash.J(rangeStart);
-				partHash.v("-");
-				partHash.J(rangeEnd);
-				partHash.v("/*");
-				AddRequestHeader("Content-Range", partHash.K());
+				partHash.Set("bytes ");
+				partHash.Append(rangeStart);
+				partHash.Append("-");
+				partHash.Append(rangeEnd);
+				partHash.Append("/*");
+				AddRequestHeader("Content-Range", partHash.GetText());
 				}
 				break;
 			}
 			// The payload hash is taken over the final body, after any data upload or JSON text is
 			// written.
-			LF(StringUtil2.Vu(body.K()));
+			LF(StringUtil2.Vu(body.GetText()));
 			SignatureBuilder.S(body, payloadHash);
 			if (operation == 8 || operation == 19)
 			{
-				AddRequestHeader("x-amz-content-sha256", payloadHash.K());
+				AddRequestHeader("x-amz-content-sha256", payloadHash.GetText());
 			}
 		}
 		private void BuildRequestUrl(TextBuffer2 path)
 		{
 			AdditionalHeaders.Clear();
-			path.S(GetUrl());
+			path.Set(GetUrl());
 			// Query pairs already in the base URL are moved into the parameter list so they are
 			// signed and written back with the operation's own parameters.
 			int queryIndex = path.eM('?');
@@ -1422,19 +1422,19 @@ namespace CloudStorage
 				TextBuffer2 value = new TextBuffer2();
 				for (int index = 0; index < pairs.U(); index++)
 				{
-					name.S(pairs.U(index));
+					name.Set(pairs.U(index));
 					int equals = name.eM('=');
-					if (equals > 0 && equals < name.W() - 1)
+					if (equals > 0 && equals < name.Length() - 1)
 					{
-						value.S(name.ek(equals + 1));
+						value.Set(name.ek(equals + 1));
 					}
 					else
 					{
-						value.D();
+						value.Clear();
 					}
 					// A pair with no '=' gives -1 here.
 					name.n(0, equals);
-					AddHeader(name.K(), value.K());
+					AddHeader(name.GetText(), value.GetText());
 				}
 			}
 
@@ -1443,11 +1443,11 @@ namespace CloudStorage
 			case 1:
 			case 2:
 			case 3:
-				path.v("/-/vaults/[VAULTNAME]");
+				path.Append("/-/vaults/[VAULTNAME]");
 				break;
 			case 4:
-				path.v("/-/vaults");
-				AddHeaderIfValue("marker", vaultMarker.K());
+				path.Append("/-/vaults");
+				AddHeaderIfValue("marker", vaultMarker.GetText());
 				// A limit is sent only for values from 1 to 999; 1000 or any value out of range
 				// means no limit parameter.
 				if (maxVaultResults > 0 && maxVaultResults < 1000) {
@@ -1457,38 +1457,38 @@ namespace CloudStorage
 			case 5:
 			case 6:
 			case 7:
-				path.v("/-/vaults/[VAULTNAME]/notification-configuration");
+				path.Append("/-/vaults/[VAULTNAME]/notification-configuration");
 				break;
 			case 8:
-				path.v("/-/vaults/[VAULTNAME]/archives");
+				path.Append("/-/vaults/[VAULTNAME]/archives");
 				break;
 			case 9:
-				path.v("/-/vaults/[VAULTNAME]/archives/[ARCHIVEID]");
+				path.Append("/-/vaults/[VAULTNAME]/archives/[ARCHIVEID]");
 				break;
 			case 10:
-				path.v("/-/vaults/[VAULTNAME]/jobs");
+				path.Append("/-/vaults/[VAULTNAME]/jobs");
 				break;
 			case 13:
-				path.v("/-/vaults/[VAULTNAME]/jobs");
+				path.Append("/-/vaults/[VAULTNAME]/jobs");
 				AddHeaderIfValue("completed", GetCompletionFilterValue());
-				AddHeaderIfValue("marker", jobMarker.K());
+				AddHeaderIfValue("marker", jobMarker.GetText());
 				AddHeaderIfValue("statuscode", GetStatusFilterValue());
 				if (maxJobResults > 0 && maxJobResults < 1000) {
 					AddHeaderInt("limit", maxJobResults);
 				}
 				break;
 			case 11:
-				path.v("/-/vaults/[VAULTNAME]/jobs/[JOBID]");
+				path.Append("/-/vaults/[VAULTNAME]/jobs/[JOBID]");
 				break;
 			case 12:
-				path.v("/-/vaults/[VAULTNAME]/jobs/[JOBID]/output");
+				path.Append("/-/vaults/[VAULTNAME]/jobs/[JOBID]/output");
 				break;
 			case 14:
-				path.v("/-/vaults/[VAULTNAME]/multipart-uploads");
+				path.Append("/-/vaults/[VAULTNAME]/multipart-uploads");
 				break;
 			case 18:
-				path.v("/-/vaults/[VAULTNAME]/multipart-uploads");
-				AddHeaderIfValue("marker", uploadMarker.K());
+				path.Append("/-/vaults/[VAULTNAME]/multipart-uploads");
+				AddHeaderIfValue("marker", uploadMarker.GetText());
 				if (maxUploadResults > 0 && maxUploadResults < 1000) {
 					AddHeaderInt("limit", maxUploadResults);
 				}
@@ -1496,11 +1496,11 @@ namespace CloudStorage
 			case 15:
 			case 16:
 			case 19:
-				path.v("/-/vaults/[VAULTNAME]/multipart-uploads/[MULUPLOADID]");
+				path.Append("/-/vaults/[VAULTNAME]/multipart-uploads/[MULUPLOADID]");
 				break;
 			case 17:
-				path.v("/-/vaults/[VAULTNAME]/multipart-uploads/[MULUPLOADID]");
-				AddHeaderIfValue("marker", partMarker.K());
+				path.Append("/-/vaults/[VAULTNAME]/multipart-uploads/[MULUPLOADID]");
+				AddHeaderIfValue("marker", partMarker.GetText());
 				if (maxPartResults > 0 && maxPartResults < 1000) {
 					AddHeaderInt("limit", maxPartResults);
 				}
@@ -1509,17 +1509,17 @@ namespace CloudStorage
 
 			// Placeholders are filled after the path is chosen; each value is encoded so it stays
 			// one path segment.
-			path.r("[VAULTNAME]", EncodePathSegment(vaultName.K()));
-			path.r("[ARCHIVEID]", EncodePathSegment(archiveId.K()));
-			path.r("[JOBID]", EncodePathSegment(jobId.K()));
-			path.r("[MULUPLOADID]", EncodePathSegment(uploadId.K()));
+			path.r("[VAULTNAME]", EncodePathSegment(vaultName.GetText()));
+			path.r("[ARCHIVEID]", EncodePathSegment(archiveId.GetText()));
+			path.r("[JOBID]", EncodePathSegment(jobId.GetText()));
+			path.r("[MULUPLOADID]", EncodePathSegment(uploadId.GetText()));
 
 			for (int index = 0; index < AdditionalHeaders.Count; index++)
 			{
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
-				path.r(index > 0 ? '&' : '?');
+				path.Append(index > 0 ? '&' : '?');
 				path.eO(param.x());
-				path.r('=');
+				path.Append('=');
 				path.eO(param.I());
 			}
 		}
@@ -1529,9 +1529,9 @@ namespace CloudStorage
 			if (IsEncryptionConfigured())
 			{
 				GenerateTempPath(tempFile);
-				await ProcessFileAsync(tempFile.K(), true, requestData, UploadStream);
-				await EncryptStreamAsync(body, tempFile.K());
-				DeleteFileQuietly(tempFile.K());
+				await ProcessFileAsync(tempFile.GetText(), true, requestData, UploadStream);
+				await EncryptStreamAsync(body, tempFile.GetText());
+				DeleteFileQuietly(tempFile.GetText());
 			}
 			else if (UploadStream != null)
 			{
@@ -1550,19 +1550,19 @@ namespace CloudStorage
 			{
 				body.n(requestData.b());
 			}
-			BeginNestedProgress(body.W());
+			BeginNestedProgress(body.Length());
 		}
 		private void ClearResults()
 		{
 			switch (operation)
 			{
 			case 1:
-				locationUri.D();
+				locationUri.Clear();
 				break;
 			case 4:
 				// When pages accumulate, the list is cleared only on the first page, meaning no
 				// marker is set yet.
-				if (!AccumulatePages || vaultMarker.W() == 0)
+				if (!AccumulatePages || vaultMarker.Length() == 0)
 				{
 					vaults.Clear();
 				}
@@ -1575,45 +1575,45 @@ namespace CloudStorage
 				notificationConfig.K();
 				break;
 			case 8:
-				locationUri.D();
-				archiveId.D();
+				locationUri.Clear();
+				archiveId.Clear();
 				break;
 			case 10:
-				locationUri.D();
-				jobId.D();
+				locationUri.Clear();
+				jobId.Clear();
 				break;
 			case 11:
 				jobs.Clear();
 				break;
 			case 13:
-				if (!AccumulatePages || jobMarker.W() == 0)
+				if (!AccumulatePages || jobMarker.Length() == 0)
 				{
 					jobs.Clear();
 				}
 				break;
 			case 14:
-				locationUri.D();
-				uploadId.D();
+				locationUri.Clear();
+				uploadId.Clear();
 				parts.Clear();
 				break;
 			case 17:
-				if (!AccumulatePages || partMarker.W() == 0)
+				if (!AccumulatePages || partMarker.Length() == 0)
 				{
 					parts.Clear();
 				}
 				break;
 			case 18:
-				if (!AccumulatePages || uploadMarker.W() == 0)
+				if (!AccumulatePages || uploadMarker.Length() == 0)
 				{
 					multipartUploads.Clear();
 				}
 				break;
 			case 15:
-				locationUri.D();
-				archiveId.D();
+				locationUri.Clear();
+				archiveId.Clear();
 				break;
 			}
-			requestId.D();
+			requestId.Clear();
 		}
 		private void ReadResponseText(TextBuffer2 text)
 		{
@@ -1623,7 +1623,7 @@ namespace CloudStorage
 		{
 			try
 			{
-				result.S(address);
+				result.Set(address);
 				result.Y();
 				// Takes the text between "glacier." and ".amazonaws.com" as the region; if the
 				// address does not match, the configured region or us-east-1 is used.
@@ -1633,7 +1633,7 @@ namespace CloudStorage
 				(System.Exception) {
 				// Any failure while cutting the address falls back here rather than aborting the
 				// signing.
-				result.S(region.W() > 0 ? region.K() : "us-east-1");
+				result.Set(region.Length() > 0 ? region.GetText() : "us-east-1");
 			}
 		}
 		private void SignRequest(string method, string requestUrl)
@@ -1643,8 +1643,8 @@ namespace CloudStorage
 
 			GetRegionFromUrl(requestUrl, regionName);
 			ConfigureSigner();
-			signer.n(false, method, regionName.K(), requestUrl, AdditionalHeaders, ico, payloadHash.K(), authorization);
-			GB(authorization.K());
+			signer.n(false, method, regionName.GetText(), requestUrl, AdditionalHeaders, ico, payloadHash.GetText(), authorization);
+			GB(authorization.GetText());
 		}
 		private async System.Threading.Tasks.Task SendRequestAsync()
 		{
@@ -1662,18 +1662,18 @@ namespace CloudStorage
 				GetHttpMethod(method);
 				// Signing must come after the URL, headers and body are built, since it covers the
 				// query pairs, header list and payload hash.
-				SignRequest(method.K(), path.K());
+				SignRequest(method.GetText(), path.GetText());
 				ApplyHeaders();
-				await ExecuteRequestAsync(method, path.K());
+				await ExecuteRequestAsync(method, path.GetText());
 			}	finally
 			{
 				EndProgress();
 			}
-			requestId.S(GetHeaderValue("x-amzn-RequestId"));
+			requestId.Set(GetHeaderValue("x-amzn-RequestId"));
 			switch (operation)
 			{
 			case 1:
-				locationUri.S(GetHeaderValue("Location"));
+				locationUri.Set(GetHeaderValue("Location"));
 				break;
 			case 2:
 				break;
@@ -1691,27 +1691,27 @@ namespace CloudStorage
 			case 7:
 				break;
 			case 8:
-				locationUri.S(GetHeaderValue("Location"));
-				archiveId.S(GetHeaderValue("x-amz-archive-id"));
+				locationUri.Set(GetHeaderValue("Location"));
+				archiveId.Set(GetHeaderValue("x-amz-archive-id"));
 				break;
 			case 9:
 				break;
 			case 10:
-				locationUri.S(GetHeaderValue("Location"));
-				jobId.S(GetHeaderValue("x-amz-job-id"));
+				locationUri.Set(GetHeaderValue("Location"));
+				jobId.Set(GetHeaderValue("x-amz-job-id"));
 				break;
 			case 11:
 				ParseJob("/json/", true, false);
 				break;
 			case 12:
-				contentType.S(GetHeaderValue("Content-Type"));
-				if (contentType.eJ("application/octet-stream"))
+				contentType.Set(GetHeaderValue("Content-Type"));
+				if (contentType.Contains("application/octet-stream"))
 				{
 					if (!IsEncryptionConfigured())
 					{
 						ReadBodyBytes(requestData);
-						responseText.D();
-						treeHash.S(GetHeaderValue("x-amz-sha256-tree-hash"));
+						responseText.Clear();
+						treeHash.Set(GetHeaderValue("x-amz-sha256-tree-hash"));
 					}
 				}
 				else
@@ -1724,12 +1724,12 @@ namespace CloudStorage
 				ParseJobList();
 				break;
 			case 14:
-				locationUri.S(GetHeaderValue("Location"));
-				uploadId.S(GetHeaderValue("x-amz-multipart-upload-id"));
+				locationUri.Set(GetHeaderValue("Location"));
+				uploadId.Set(GetHeaderValue("x-amz-multipart-upload-id"));
 				break;
 			case 15:
-				locationUri.S(GetHeaderValue("Location"));
-				archiveId.S(GetHeaderValue("x-amz-archive-id"));
+				locationUri.Set(GetHeaderValue("Location"));
+				archiveId.Set(GetHeaderValue("x-amz-archive-id"));
 				break;
 			case 16:
 				break;
@@ -1740,7 +1740,7 @@ namespace CloudStorage
 				ParseUploadList();
 				break;
 			case 19:
-				treeHash.S(GetHeaderValue("x-amz-sha256-tree-hash"));
+				treeHash.Set(GetHeaderValue("x-amz-sha256-tree-hash"));
 				break;
 			}
 		}
@@ -1787,41 +1787,41 @@ namespace CloudStorage
 				TextBuffer2 body = new TextBuffer2();
 				TextBuffer2 message = new TextBuffer2();
 				body.n(tb());
-				if (body.W() > 0)
+				if (body.Length() > 0)
 				{
 					isJson = IsJsonResponse();
 					if (isJson)
 					{
-						await jsonReader.cM(body.K());
+						await jsonReader.cM(body.GetText());
 						TextBuffer2 value = new TextBuffer2();
 						ReadPath("/json/code", value);
-						if (value.W() > 0)
+						if (value.Length() > 0)
 						{
-							message.S(value.K());
-							message.r(':');
+							message.Set(value.GetText());
+							message.Append(':');
 						}
-						value.D();
+						value.Clear();
 						ReadPath("/json/message", value);
-						message.v(value.K());
+						message.Append(value.GetText());
 					} else if (IsXmlResponse())
 					{
-						await xmlParser.jM(body.K());
+						await xmlParser.jM(body.GetText());
 						if (xmlParser.jn("/Code"))
 						{
 							xmlParser.jz("/Code");
-							message.S(xmlParser.iX());
-							message.r(':');
+							message.Set(xmlParser.iX());
+							message.Append(':');
 						}
 						if (xmlParser.jn("/Message"))
 						{
 							xmlParser.jz("/Message");
-							message.v(xmlParser.iX());
+							message.Append(xmlParser.iX());
 						}
 					}
 				}
-				if (message.W() == 0)
+				if (message.Length() == 0)
 					throw error;
-				throw new ApiException(600, message.K());
+				throw new ApiException(600, message.GetText());
 			}
 			else
 			{
@@ -1839,43 +1839,43 @@ namespace CloudStorage
 		private bool IsJsonResponse()
 		{
 			TextBuffer2 contentType = new TextBuffer2();
-			contentType.S(GetHeaderValue("Content-Type"));
-			return contentType.eJ("/json");
+			contentType.Set(GetHeaderValue("Content-Type"));
+			return contentType.Contains("/json");
 		}
 		private bool IsXmlResponse()
 		{
 			TextBuffer2 contentType = new TextBuffer2();
-			contentType.S(GetHeaderValue("Content-Type"));
-			return contentType.eJ("/xml");
+			contentType.Set(GetHeaderValue("Content-Type"));
+			return contentType.Contains("/xml");
 		}
 		private void ReadValue(string path, string name, TextBuffer2 result)
 		{
 			TextBuffer2 fullPath = new TextBuffer2();
-			fullPath.v(path);
-			fullPath.v(name);
-			ReadPath(fullPath.K(), result);
+			fullPath.Append(path);
+			fullPath.Append(name);
+			ReadPath(fullPath.GetText(), result);
 		}
 		private void ReadPath(string path, TextBuffer2 result)
 		{
-			result.D();
+			result.Clear();
 			if (isJson)
 			{
 				if (jsonReader.cU(path))
 				{
 					jsonReader.cY(path);
-					result.S(jsonReader.Lh());
+					result.Set(jsonReader.Lh());
 					// A JSON null becomes an empty value, and surrounding quotes are stripped.
 					if (result.Z("null"))
 					{
-						result.D();
+						result.Clear();
 					}
-					result.eu('"');
+					result.Append('"');
 				}
 			}
 			else if (xmlParser.jn(path))
 			{
 				xmlParser.jz(path);
-				result.S(xmlParser.iX());
+				result.Set(xmlParser.iX());
 			}
 		}
 		private int GetArrayCount(string path)

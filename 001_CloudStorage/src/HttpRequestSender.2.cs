@@ -657,7 +657,7 @@ namespace CloudStorage
 			TextBuffer2 buffer = new TextBuffer2();
 			// The result depends only on value.Length, never on its characters.
 			buffer.p(value.Length, 'x');
-			return buffer.K();
+			return buffer.GetText();
 		}
 
 		private void ApplyProxyAuth()

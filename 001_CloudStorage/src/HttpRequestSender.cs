@@ -465,7 +465,7 @@ namespace CloudStorage {
 			{
 				TextBuffer2 pacLog = new TextBuffer2();
 				proxyList = ProxyData.W(this.proxyUrl, pacLog);
-				string[] logLines = StringUtil2.mf(pacLog.K(),"\r\n");
+				string[] logLines = StringUtil2.mf(pacLog.GetText(),"\r\n");
 				int lineIndex = 0;
 				while (lineIndex < logLines.Length)
 				{

@@ -5,28 +5,28 @@ namespace CloudStorage {
 	/// ItemList event's values in its order: r id, W name, U parent id, K path, p creator first name, q type,
 	/// J creator last name, T creation date, H description, C expiration date, S size.</summary>
 	internal sealed partial class ItemDetailWriter {
-		public void K(string value) { text1.S(value); }
-		public string r() { return text1.K(); }
-		public void a(string value) { text2.S(value); }
-		public string W() { return text2.K(); }
-		public string GetName() { return text2.K(); }
-		public void p(string value) { text3.S(value); }
-		public string U() { return text3.K(); }
-		public string GetParentId() { return text3.K(); }
-		public void T(string value) { text4.S(value); }
-		public string K() { return text4.K(); }
-		public void x(string value) { text5.S(value); }
-		public string p() { return text5.K(); }
-		public void I(string value) { text6.S(value); }
-		public string J() { return text6.K(); }
-		public void M(string value) { text7.S(value); }
-		public string T() { return text7.K(); }
-		public void H(string value) { text8.S(value); }
-		public string H() { return text8.K(); }
-		public string GetDescription() { return text8.K(); }
-		public void C(string value) { text9.S(value); }
-		public string C() { return text9.K(); }
-		public string GetExpirationDate() { return text9.K(); }
+		public void K(string value) { text1.Set(value); }
+		public string r() { return text1.GetText(); }
+		public void a(string value) { text2.Set(value); }
+		public string W() { return text2.GetText(); }
+		public string GetName() { return text2.GetText(); }
+		public void p(string value) { text3.Set(value); }
+		public string U() { return text3.GetText(); }
+		public string GetParentId() { return text3.GetText(); }
+		public void T(string value) { text4.Set(value); }
+		public string K() { return text4.GetText(); }
+		public void x(string value) { text5.Set(value); }
+		public string p() { return text5.GetText(); }
+		public void I(string value) { text6.Set(value); }
+		public string J() { return text6.GetText(); }
+		public void M(string value) { text7.Set(value); }
+		public string T() { return text7.GetText(); }
+		public void H(string value) { text8.Set(value); }
+		public string H() { return text8.GetText(); }
+		public string GetDescription() { return text8.GetText(); }
+		public void C(string value) { text9.Set(value); }
+		public string C() { return text9.GetText(); }
+		public string GetExpirationDate() { return text9.GetText(); }
 		public void n(long value) { longValue = value; }
 		public long S() { return longValue; }
 		public void S(int value) { intValue = value; }

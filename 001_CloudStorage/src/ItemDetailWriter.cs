@@ -20,69 +20,69 @@ namespace CloudStorage
 			// Both numbers go back to 0, matching their initializers.
 			this.longValue=0;
 			intValue=0;
-			this.text1.D();
-			this.text2.D();
-			this.text3.D();
-			this.text4.D();
-			this.text5.D();
-			this.text6.D();
-			this.text7.D();
-			this.text8.D();
-			this.text9.D();
+			this.text1.Clear();
+			this.text2.Clear();
+			this.text3.Clear();
+			this.text4.Clear();
+			this.text5.Clear();
+			this.text6.Clear();
+			this.text7.Clear();
+			this.text8.Clear();
+			this.text9.Clear();
 		}
 		public string GetText2() {
-			return this.text2.K();
+			return this.text2.GetText();
 		}
 		public void SetText2(string value) {
-			this.text2.S(value);
+			this.text2.Set(value);
 		}
 		public string GetText3() {
-			return this.text3.K();
+			return this.text3.GetText();
 		}
 		public void SetText3(string value) {
-			this.text3.S(value);
+			this.text3.Set(value);
 		}
 		public string GetText1() {
-			return this.text1.K();
+			return this.text1.GetText();
 		}
 		public void SetText1(string value) {
-			this.text1.S(value);
+			this.text1.Set(value);
 		}
 		public string GetText4() {
-			return this.text4.K();
+			return this.text4.GetText();
 		}
 		public void SetText4(string value) {
-			this.text4.S(value);
+			this.text4.Set(value);
 		}
 		public string GetText5() {
-			return this.text5.K();
+			return this.text5.GetText();
 		}
 		public void SetText5(string value) {
-			this.text5.S(value);
+			this.text5.Set(value);
 		}
 		public string GetText6() {
-			return this.text6.K();
+			return this.text6.GetText();
 		}
 		public void SetText6(string value) {
-			this.text6.S(value);
+			this.text6.Set(value);
 		}
 		public string GetText7() {
-			return this.text7.K();
+			return this.text7.GetText();
 		}
 		public void SetText7(string value) {
-			this.text7.S(value);
+			this.text7.Set(value);
 		}
 		public string GetText8() {
-			return this.text8.K();
+			return this.text8.GetText();
 		}
 		public void SetText8(string value) {
-			this.text8.S(value);
+			this.text8.Set(value);
 		}
 		public string GetText9() {
-			return this.text9.K();
+			return this.text9.GetText();
 		}
 		public void SetText9(string value) {
-			this.text9.S(value);
+			this.text9.Set(value);
 		}
 		public long GetLongValue() {
 			return this.longValue;

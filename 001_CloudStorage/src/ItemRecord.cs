@@ -17,55 +17,55 @@ namespace CloudStorage
 		/// text5.
 		/// </summary>
 		public ItemRecord(string first,string second,int numberValue,string fourth,string fifth) {
-			this.text1.S(first); 
-			this.text2.S(second); 
+			this.text1.Set(first); 
+			this.text2.Set(second); 
 			this.number=numberValue; 
-			this.text4.S(fourth); 
-			this.text5.S(fifth);
+			this.text4.Set(fourth); 
+			this.text5.Set(fifth);
 		}
 		public void Reset() {
-			this.text1.D(); 
-			this.text2.D(); 
-			this.text3.D(); 
+			this.text1.Clear(); 
+			this.text2.Clear(); 
+			this.text3.Clear(); 
 			this.number=-1; 
-			this.text4.D();
-			this.text5.D();
+			this.text4.Clear();
+			this.text5.Clear();
 		}
 		public string GetText1() {
-			return this.text1.K();
+			return this.text1.GetText();
 		}
 		public string GetText2() {
-			return this.text2.K();
+			return this.text2.GetText();
 		}
 		public string GetText3() {
-			return this.text3.K();
+			return this.text3.GetText();
 		}
 		public int GetNumber() {
 			return this.number;
 		}
 		public string GetText4() {
-			return this.text4.K();
+			return this.text4.GetText();
 		}
 		public string GetText5() {
-			return this.text5.K();
+			return this.text5.GetText();
 		}
 		public void SetText1(string value) {
-			this.text1.S(value);
+			this.text1.Set(value);
 		}
 		public void SetText2(string value) {
-			this.text2.S(value);
+			this.text2.Set(value);
 		}
 		public void SetText3(string value) {
-			this.text3.S(value);
+			this.text3.Set(value);
 		}
 		public void SetNumber(int value) {
 			this.number=value;
 		}
 		public void SetText4(string value) {
-			this.text4.S(value);
+			this.text4.Set(value);
 		}
 		public void SetText5(string value) {
-			this.text5.S(value);
+			this.text5.Set(value);
 		}
 		public Object Clone() {
 			// Shallow copy, so the clone shares the TextBuffer2 objects.

@@ -43,25 +43,25 @@ namespace CloudStorage
     public void Reset()
     {
       this.keySize = 0;
-      this.userName.D();
-      this.password.D();
-      this.clientId.D();
-      this.clientSecret.D();
+      this.userName.Clear();
+      this.password.Clear();
+      this.clientId.Clear();
+      this.clientSecret.Clear();
       this.useSalt = false;
-      this.scope.D();
-      this.redirectUri.D();
-      this.audience.D();
-      this.issuer.D();
+      this.scope.Clear();
+      this.redirectUri.Clear();
+      this.audience.Clear();
+      this.issuer.Clear();
       this.hashAlgorithm = 0;
-      this.subject.D();
-      this.nonce.D();
-      this.signature.D();
-      this.publicKey.D();
-      this.privateKey.D();
-      this.certificate.D();
-      this.sha256Hash.D();
-      this.sha512Hash.D();
-      this.salt.D();
+      this.subject.Clear();
+      this.nonce.Clear();
+      this.signature.Clear();
+      this.publicKey.Clear();
+      this.privateKey.Clear();
+      this.certificate.Clear();
+      this.sha256Hash.Clear();
+      this.sha512Hash.Clear();
+      this.salt.Clear();
       this.timestamp = 0L;
       this.iterations = 0;
     }
@@ -70,37 +70,37 @@ namespace CloudStorage
 
     public void SetKeySize(int c) => this.keySize = c;
 
-    public string GetUserName() => this.userName.K();
+    public string GetUserName() => this.userName.GetText();
 
-    public void SetUserName(string c) => this.userName.S(c);
+    public void SetUserName(string c) => this.userName.Set(c);
 
-    public string GetPassword() => this.password.K();
+    public string GetPassword() => this.password.GetText();
 
-    public void SetPassword(string c) => this.password.S(c);
+    public void SetPassword(string c) => this.password.Set(c);
 
-    public string GetClientId() => this.clientId.K();
+    public string GetClientId() => this.clientId.GetText();
 
-    public void SetClientId(string c) => this.clientId.S(c);
+    public void SetClientId(string c) => this.clientId.Set(c);
 
-    public string GetClientSecret() => this.clientSecret.K();
+    public string GetClientSecret() => this.clientSecret.GetText();
 
-    public void SetClientSecret(string c) => this.clientSecret.S(c);
+    public void SetClientSecret(string c) => this.clientSecret.Set(c);
 
     public bool IsUseSalt() => this.useSalt;
 
     public void SetUseSalt(bool c) => this.useSalt = c;
 
-    public string GetScope() => this.scope.K();
+    public string GetScope() => this.scope.GetText();
 
-    public void SetScope(string c) => this.scope.S(c);
+    public void SetScope(string c) => this.scope.Set(c);
 
-    public string GetRedirectUri() => this.redirectUri.K();
+    public string GetRedirectUri() => this.redirectUri.GetText();
 
-    public void SetRedirectUri(string c) => this.redirectUri.S(c);
+    public void SetRedirectUri(string c) => this.redirectUri.Set(c);
 
-    public string GetAudience() => this.audience.K();
+    public string GetAudience() => this.audience.GetText();
 
-    public void SetAudience(string c) => this.audience.S(c);
+    public void SetAudience(string c) => this.audience.Set(c);
 
     /// <summary>
     /// Chooses the returned text by hashAlgorithm: 0 gives sha256Hash and 2 gives sha512Hash.
@@ -110,11 +110,11 @@ namespace CloudStorage
       switch (this.hashAlgorithm)
       {
         case 0:
-          return this.sha256Hash.K();
+          return this.sha256Hash.GetText();
         case 1:
-          return this.clientId.K();
+          return this.clientId.GetText();
         case 2:
-          return this.sha512Hash.K();
+          return this.sha512Hash.GetText();
         // Not reached through the shown setters, since SetHashAlgorithm admits only 0, 1 and 2.
         default:
           return "";
@@ -133,41 +133,41 @@ namespace CloudStorage
       this.hashAlgorithm = c;
     }
 
-    public string GetIssuer() => this.issuer.K();
+    public string GetIssuer() => this.issuer.GetText();
 
-    public void SetIssuer(string c) => this.issuer.S(c);
+    public void SetIssuer(string c) => this.issuer.Set(c);
 
-    public string GetSubject() => this.subject.K();
+    public string GetSubject() => this.subject.GetText();
 
-    public void SetSubject(string c) => this.subject.S(c);
+    public void SetSubject(string c) => this.subject.Set(c);
 
-    public string GetNonce() => this.nonce.K();
+    public string GetNonce() => this.nonce.GetText();
 
-    public void SetNonce(string c) => this.nonce.S(c);
+    public void SetNonce(string c) => this.nonce.Set(c);
 
-    public string GetSignature() => this.signature.K();
+    public string GetSignature() => this.signature.GetText();
 
-    public void SetSignature(string c) => this.signature.S(c);
+    public void SetSignature(string c) => this.signature.Set(c);
 
-    public string GetPublicKey() => this.publicKey.K();
+    public string GetPublicKey() => this.publicKey.GetText();
 
-    public void SetPublicKey(string c) => this.publicKey.S(c);
+    public void SetPublicKey(string c) => this.publicKey.Set(c);
 
-    public string GetPrivateKey() => this.privateKey.K();
+    public string GetPrivateKey() => this.privateKey.GetText();
 
-    public void SetPrivateKey(string c) => this.privateKey.S(c);
+    public void SetPrivateKey(string c) => this.privateKey.Set(c);
 
-    public string GetCertificate() => this.certificate.K();
+    public string GetCertificate() => this.certificate.GetText();
 
-    public void SetCertificate(string c) => this.certificate.S(c);
+    public void SetCertificate(string c) => this.certificate.Set(c);
 
-    public string GetSha256Hash() => this.sha256Hash.K();
+    public string GetSha256Hash() => this.sha256Hash.GetText();
 
-    public void SetSha256Hash(string c) => this.sha256Hash.S(c);
+    public void SetSha256Hash(string c) => this.sha256Hash.Set(c);
 
-    public string GetSha512Hash() => this.sha512Hash.K();
+    public string GetSha512Hash() => this.sha512Hash.GetText();
 
-    public void SetSha512Hash(string c) => this.sha512Hash.S(c);
+    public void SetSha512Hash(string c) => this.sha512Hash.Set(c);
 
     public long GetTimestamp() => this.timestamp;
 
@@ -177,9 +177,9 @@ namespace CloudStorage
 
     public void SetIterations(int c) => this.iterations = c;
 
-    public string GetSalt() => this.salt.K();
+    public string GetSalt() => this.salt.GetText();
 
-    public void SetSalt(string c) => this.salt.S(c);
+    public void SetSalt(string c) => this.salt.Set(c);
 
     /// <summary>
     /// Shallow copy: the clone refers to the same TextBuffer2 objects as this one, including

@@ -36,15 +36,15 @@ base.GB(value);
  AdditionalHeaders.Clear();
  int queryIndex;
  if (operation == 8) {
-  if (this.W(primaryItemId.K()) != 0) {
-   url.S(primaryItemId.K());
+  if (this.W(primaryItemId.GetText()) != 0) {
+   url.Set(primaryItemId.GetText());
   }
   else {
-   url.S(fallbackItemId.K());
+   url.Set(fallbackItemId.GetText());
   }
  }
  else {
-  url.S(ServiceUrl());
+  url.Set(ServiceUrl());
   // Caller-supplied parameters are queued before the operation's own, so on the address they come
   // first.
   for (int i = 0; i < extraParams.Count; i++) {
@@ -62,54 +62,54 @@ base.GB(value);
   var pair = new TextBuffer2();
   var value = new TextBuffer2();
   for (int i = 0; i < pairs.U(); i++) {
-   pair.S(pairs.U(i));
+   pair.Set(pairs.U(i));
    int separator = pair.eM('=');
    // A pair with no '=' or nothing after it gets an empty value; the name is then cut to the text
    // before '='.
-   if (separator > 0 && separator < pair.W() - 1) {
-    value.S(pair.ek(separator + 1));
+   if (separator > 0 && separator < pair.Length() - 1) {
+    value.Set(pair.ek(separator + 1));
    }
    else {
-    value.D();
+    value.Clear();
    }
    // With no '=', separator is -1, so this call gets a length of -1.
    pair.n(0, separator);
-   AddHeader(pair.K(), value.K());
+   AddHeader(pair.GetText(), value.GetText());
   }
  }
  switch (operation) {
    case 1:
-     url.v("/Items([ITEMID])/Copy");
-     AddHeader("targetid", folderId.K());
+     url.Append("/Items([ITEMID])/Copy");
+     AddHeader("targetid", folderId.GetText());
      break;
    case 2:
-     url.v("/Items([ITEMID])/Folder");
+     url.Append("/Items([ITEMID])/Folder");
      break;
    case 3:
    case 4:
-     url.v("/Items([ITEMID])");
+     url.Append("/Items([ITEMID])");
      AddHeader("forceSync", this.forceSync ? "true" : "false");
      break;
    case 5:
      // An empty item id switches to path lookup, so the path is used only when no id is set.
-     if (itemId.W() != 0) {
-       url.v("/Items([ITEMID])");
+     if (itemId.Length() != 0) {
+       url.Append("/Items([ITEMID])");
        AddHeader("includeDeleted", this.includeDeleted ? "true" : "false");
      }
      else {
-       url.v("/Items/ByPath");
-       AddHeader("path", itemPath.K());
+       url.Append("/Items/ByPath");
+       AddHeader("path", itemPath.GetText());
      }
      break;
    case 6:
-     url.v("/Items([ITEMID])/Children");
+     url.Append("/Items([ITEMID])/Children");
 AddHeader("includeDeleted", this.includeDeleted ? "true" : "false");
      break;
    case 7:
-     url.v("/Items([ITEMID])/Upload");
+     url.Append("/Items([ITEMID])/Upload");
      AddHeader("method", pB());
      AddHeader("canResume", AutoCloseFlag ? "true" : "false");
-     AddHeader("fileName", fileName.K());
+     AddHeader("fileName", fileName.GetText());
      AddHeaderLong("fileSize", fileSize);
      AddHeader("raw", "true");
 AddHeader("overwrite", this.Overwrite ? "true" : "false");
@@ -119,121 +119,121 @@ AddHeader("overwrite", this.Overwrite ? "true" : "false");
      if (AutoCloseFlag) {
        AddHeaderInt("index", chunkIndex);
        AddHeaderLong("byteOffset", base.StartByte);
-       AddHeader("hash", chunkHash.K());
+       AddHeader("hash", chunkHash.GetText());
        AddHeader("finish", uploadFinished ? "true" : "false");
-       AddHeaderIfValue("filehash", uploadFinished ? this.fileHash.K() : "");
+       AddHeaderIfValue("filehash", uploadFinished ? this.fileHash.GetText() : "");
      }
      break;
    case 9:
-     url.v("/Items([ITEMID])/Download");
+     url.Append("/Items([ITEMID])/Download");
      break;
    case 10:
    case 29:
-     url.v("/Shares");
+     url.Append("/Shares");
      AddHeader("notify", shareSettings.o() ? "true" : "false");
      break;
    case 13:
-     url.v("/Shares([LINKID])");
+     url.Append("/Shares([LINKID])");
      AddHeader("includeExpired", this.includeExpiredLinks ? "true" : "false");
      AddHeader("$expand", "Settings");
      break;
    case 11:
-     url.v("/Shares([LINKID])");
+     url.Append("/Shares([LINKID])");
      break;
    case 14:
-     url.v("/Shares");
+     url.Append("/Shares");
      AddHeader("includeExpired", this.includeExpiredLinks ? "true" : "false");
 AddHeader("$expand", "Settings");
      break;
    case 15:
-     url.v("/Shares([LINKID])/items");
+     url.Append("/Shares([LINKID])/items");
      break;
    case 12:
-     url.v("/Shares([LINKID])");
+     url.Append("/Shares([LINKID])");
      break;
    case 16:
-     url.v("/Users");
+     url.Append("/Users");
      break;
    case 17:
-     url.v("/Users([USERID])");
+     url.Append("/Users([USERID])");
      AddHeader("completely", this.deleteUserCompletely ? "true" : "false");
      break;
    case 18:
-     url.v("/Users([USERID])");
+     url.Append("/Users([USERID])");
 break;
    case 19:
-     if (W(emailAddress.K()) == 0) {
-       url.v("/Users([USERID])");
+     if (W(emailAddress.GetText()) == 0) {
+       url.Append("/Users([USERID])");
      }
      else {
-       url.v("/Users");
-    AddHeader("emailaddress", emailAddress.K());
+       url.Append("/Users");
+    AddHeader("emailaddress", emailAddress.GetText());
      }
      break;
    case 20:
-     url.v("/Accounts/AddressBook");
-AddHeaderIfValue("type", userListType.K());
+     url.Append("/Accounts/AddressBook");
+AddHeaderIfValue("type", userListType.GetText());
      break;
    case 21:
    case 22:
-     url.v("/Items([ITEMID])/AccessControls");
+     url.Append("/Items([ITEMID])/AccessControls");
      AddHeader("recursive", recursive ? "true" : "false");
      break;
    case 23:
    case 32:
-     url.v("/AccessControls(principalid=[USERID],itemid=[ITEMID])");
+     url.Append("/AccessControls(principalid=[USERID],itemid=[ITEMID])");
      break;
    case 24:
-     url.v("/Items([ITEMID])/AccessControls");
+     url.Append("/Items([ITEMID])/AccessControls");
      break;
    case 25:
-     url.v("/Items/Search");
-     AddHeader("query", searchQuery.K());
+     url.Append("/Items/Search");
+     AddHeader("query", searchQuery.GetText());
      AddHeaderInt("skip", searchSkip);
      // Zero or a negative page size leaves the parameter off, so the server's default applies.
      if (maxResults > 0)
        AddHeaderInt("maxResults", maxResults);
      break;
    case 26:
-     url.v(customPath.K());
+     url.Append(customPath.GetText());
      break;
    case 27:
-     url.v("/Items([ITEMID])");
+     url.Append("/Items([ITEMID])");
      break;
    case 28:
-     url.v("/Items([ITEMID])");
+     url.Append("/Items([ITEMID])");
      break;
    case 30:
-     url.v("/Shares/Send");
+     url.Append("/Shares/Send");
      AddHeader("notify", shareSettings.o() ? "true" : "false");
      break;
    case 31:
-     url.v("/Shares/Request");
+     url.Append("/Shares/Request");
      AddHeader("notify", shareSettings.o() ? "true" : "false");
      break;
    case 33:
-     url.v("/Items([ITEMID])/BulkDelete");
+     url.Append("/Items([ITEMID])/BulkDelete");
      AddHeader("deletePermanently", deletePermanently ? "true" : "false");
      AddHeader("forceSync", this.forceSync ? "true" : "false");
      break;
  }
  // Placeholders are replaced only after the path is built, so the ids fill any template chosen
  // above, including a custom path.
- url.r("[SUBDOMAIN]", subdomain.K());
- url.r("[ITEMID]", itemId.K());
- url.r("[LINKID]", linkId.K());
- url.r("[USERID]", userId.K());
+ url.r("[SUBDOMAIN]", subdomain.GetText());
+ url.r("[ITEMID]", itemId.GetText());
+ url.r("[LINKID]", linkId.GetText());
+ url.r("[USERID]", userId.GetText());
  for (int i = 0; i < AdditionalHeaders.Count; i++) {
   QueryParam param = (QueryParam) AdditionalHeaders[i];
   // The first parameter opens the query with '?' and the rest join with '&'; the values come in
   // the order they were added.
-  url.r((i > 0) ? '&' : '?');
+  url.Append((i > 0) ? '&' : '?');
   url.eO(param.x());
-  url.r('=');
+  url.Append('=');
   // Upload-chunk values are appended as they stand, while every other operation writes them
   // through the same call that writes the names.
   if (operation == 8) {
-    url.v(param.I());
+    url.Append(param.I());
   }
   else {
     url.eO(param.I());
@@ -247,106 +247,106 @@ AddHeaderIfValue("type", userListType.K());
  private void SetHttpMethod(int operation, TextBuffer2 method) {
   switch (operation) {
     case 1:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 2:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 3:
-      method.S("DELETE");
+      method.Set("DELETE");
       break;
     case 4:
-      method.S("PATCH");
+      method.Set("PATCH");
       break;
     case 5:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 6:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 7:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 8:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 9:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 10:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 13:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 11:
-      method.S("DELETE");
+      method.Set("DELETE");
       break;
     case 12:
-      method.S("PATCH");
+      method.Set("PATCH");
       break;
     case 14:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 15:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 16:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 17:
-      method.S("DELETE");
+      method.Set("DELETE");
       break;
     case 18:
-      method.S("PATCH");
+      method.Set("PATCH");
       break;
     case 19:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 20:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 21:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 22:
-      method.S("PATCH");
+      method.Set("PATCH");
       break;
     case 23:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 32:
-      method.S("DELETE");
+      method.Set("DELETE");
       break;
     case 24:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 25:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 26:
-      method.S(customMethod.K());
+      method.Set(customMethod.GetText());
       break;
     case 27:
-      method.S("PATCH");
+      method.Set("PATCH");
       break;
     case 28:
-      method.S("GET");
+      method.Set("GET");
       break;
     case 29:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 30:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 31:
-      method.S("POST");
+      method.Set("POST");
       break;
     case 33:
-      method.S("POST");
+      method.Set("POST");
       break;
     default:
-      method.S("GET");
+      method.Set("GET");
       break;
   }
  }
@@ -379,12 +379,12 @@ AddHeaderIfValue("type", userListType.K());
   else if (shareType == 1) {
    if (forEmail) {
     shareBody.C("\"FolderId\":\"");
-    shareBody.C(folderId.K());
+    shareBody.C(folderId.GetText());
     shareBody.C("\",\r\n");
    }
    else {
     shareBody.C("\"Parent\":{\"Id\":\"");
-    shareBody.C(folderId.K());
+    shareBody.C(folderId.GetText());
     shareBody.C("\"},\r\n");
    }
   }
@@ -404,9 +404,9 @@ AddHeaderIfValue("type", userListType.K());
       }
     }
     shareBody.C("\"Subject\":\"");
-    shareBody.C(subject.K());
+    shareBody.C(subject.GetText());
     shareBody.C("\",\r\n\"Body\":\"");
-    shareBody.C(messageBody.K());
+    shareBody.C(messageBody.GetText());
     shareBody.C("\",\r\n");
   }
   // Title and expiration appear only when set, so the server defaults stay in force.
@@ -451,17 +451,17 @@ AddHeaderIfValue("type", userListType.K());
  /// composite Id.
  /// </summary>
  private void BuildPermissionBody(TextBuffer2 body, PermissionOptionsData permission, bool useCurrentIds) {
-  body.D();
-  body.M("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.K() : permission.r(), useCurrentIds ? userId.K() : permission.r(), useCurrentIds ? itemId.K() : permission.b()});
-  body.M("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.l() ? "true" : "false", permission.M() ? "true" : "false", permission.I() ? "true" : "false", permission.e() ? "true" : "false", permission.a() ? "true" : "false"});
-  body.M(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.n() ? "true" : "false", permission.S() ? "true" : "false"});
+  body.Clear();
+  body.AppendFormat("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? itemId.GetText() : permission.b()});
+  body.AppendFormat("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.l() ? "true" : "false", permission.M() ? "true" : "false", permission.I() ? "true" : "false", permission.e() ? "true" : "false", permission.a() ? "true" : "false"});
+  body.AppendFormat(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.n() ? "true" : "false", permission.S() ? "true" : "false"});
   // The message field is sent only while notification is on, even if a message has been set.
   if (notifyOnPermission) {
-    body.v(",\r\n\"Message\":\"");
-    body.v(permissionMessage.K());
-    body.v("\"");
+    body.Append(",\r\n\"Message\":\"");
+    body.Append(permissionMessage.GetText());
+    body.Append("\"");
   }
-  body.v("}");
+  body.Append("}");
  }
  internal async Task InitializeAndCompleteAsync() {
   await InitializeBaseAsync();
@@ -503,10 +503,10 @@ AddHeaderIfValue("type", userListType.K());
  }
  else if (request.H("ListUsersType")) {
    if (request.a()) {
-     result = userListType.K();
+     result = userListType.GetText();
    }
    else {
-     userListType.S(request.U());
+     userListType.Set(request.U());
      result = "";
    }
  }
@@ -521,10 +521,10 @@ AddHeaderIfValue("type", userListType.K());
  }
  else if (request.H("CreatePermissionNotifyMessage")) {
    if (request.a()) {
-     result = this.permissionMessage.K();
+     result = this.permissionMessage.GetText();
    }
    else {
-     this.permissionMessage.S(request.U());
+     this.permissionMessage.Set(request.U());
      result = "";
    }
  }
@@ -578,17 +578,17 @@ AddHeaderIfValue("type", userListType.K());
  internal async Task CommitShareAsync() {
   // The share state is turned to text and stored through the base class.
   await eue.v(true);
-  ExtraBuffer.S(eue.M());
+  ExtraBuffer.Set(eue.M());
   ExtraBuffer.T();
-  StoreBaseValue(ExtraBuffer.K());
+  StoreBaseValue(ExtraBuffer.GetText());
  }
  internal async Task<string> CopyItemAsync(string sourceItemId, string targetFolderId) {
   pd();
   CheckNotEmpty(sourceItemId, "Item id must be set before calling this method.");
-  itemId.S(sourceItemId);
-  folderId.S(targetFolderId);
+  itemId.Set(sourceItemId);
+  folderId.Set(targetFolderId);
   await ExecuteCommandAsync(1);
-  return etp.K();
+  return etp.GetText();
  }
  internal async Task<string> CreateFolderAsync(string folderName, string parentId) {
   pd();
@@ -596,10 +596,10 @@ AddHeaderIfValue("type", userListType.K());
   // An empty parent id passes this check; only null is refused.
   if (parentId == null)
     throw new ApiException(202, "Parent id can not be null when calling this method.");
-  etq.S(folderName);
-  itemId.S(parentId);
+  etq.Set(folderName);
+  itemId.Set(parentId);
   await ExecuteCommandAsync(2);
-  return etp.K();
+  return etp.GetText();
  }
  internal async Task<string> CreateLinkAsync(string ids) {
   pd();
@@ -613,7 +613,7 @@ AddHeaderIfValue("type", userListType.K());
   finally {
     itemIds.Y();
   }
-  return etn.K();
+  return etn.GetText();
  }
 }
 }

@@ -15,7 +15,7 @@ namespace CloudStorage {
 		{
 			pd();
 			if (folderId == null) throw new ApiException(202, "Folder id can not be null when calling this method.");
-			itemId.S(folderId);
+			itemId.Set(folderId);
 			await ExecuteCommandAsync(24);
 		}
 
@@ -31,16 +31,16 @@ namespace CloudStorage {
 			jy(itemId, "Item id must be set before calling this method.");
 			// Only null is rejected for the parent id, so an empty string is passed through.
 			if (parentId == null) throw new ApiException(202, "Parent id can not be null when calling this method.");
-			this.itemId.S(itemId);
-			folderId.S(parentId);
-			fileName.S(optionalId);
+			this.itemId.Set(itemId);
+			folderId.Set(parentId);
+			fileName.Set(optionalId);
 			await ExecuteCommandAsync(27);
 		}
 
 		private async Task SearchItemAsync(string itemId)
 		{
 			pd();
-			searchQuery.S(itemId);
+			searchQuery.Set(itemId);
 			await ExecuteCommandAsync(25);
 		}
 
@@ -52,11 +52,11 @@ namespace CloudStorage {
 			// match, and any other non-empty name falls through to the error.
 			if (((CharsetHolder)this).C(method, "GET") == 0 || ((CharsetHolder)this).C(method, "POST") == 0 || ((CharsetHolder)this).C(method, "HEAD") == 0 || ((CharsetHolder)this).C(method, "PUT") == 0 || ((CharsetHolder)this).C(method, "DELETE") == 0 || ((CharsetHolder)this).C(method, "PATCH") == 0)
 			{
-				customMethod.S(method);
+				customMethod.Set(method);
 			}
 			else if (((CharsetHolder)this).C(method, "") == 0)
 			{
-				customMethod.S("GET");
+				customMethod.Set("GET");
 			}
 			else
 			{
@@ -65,7 +65,7 @@ namespace CloudStorage {
 			// The path is checked after the method, so a bad method is reported first even when
 			// the path is also empty.
 			if (W(path) == 0) throw new ApiException(202, "RequestPath must not be empty.");
-			customPath.S(path);
+			customPath.Set(path);
 			shareBody.v(content);
 			// Request options are set before command 26 runs, and the body is read into bodyBuffer
 			// only after the command completes.
@@ -88,7 +88,7 @@ namespace CloudStorage {
 			// The item id is checked against the same code that is later passed to
 			// ExecuteCommandAsync, so the two values must stay in step.
 			Y(itemId, 4);
-			this.itemId.S(itemId);
+			this.itemId.Set(itemId);
 			await ExecuteCommandAsync(4);
 		}
 
@@ -96,7 +96,7 @@ namespace CloudStorage {
 		{
 			pd();
 			Y(itemId, 12);
-			linkId.S(itemId);
+			linkId.Set(itemId);
 			await ExecuteCommandAsync(12);
 		}
 
@@ -115,11 +115,11 @@ namespace CloudStorage {
 		{
 			pd();
 			jy(userId, "User id must be set before calling this method.");
-			this.userId.S(userId);
-			y.S(name);
-			etl.S(email);
-			emailAddress.S(company);
-			V.S(title);
+			this.userId.Set(userId);
+			y.Set(name);
+			etl.Set(email);
+			emailAddress.Set(company);
+			V.Set(title);
 			await ExecuteCommandAsync(18);
 		}
 
@@ -131,10 +131,10 @@ namespace CloudStorage {
 			pd();
 			jy(fileName, "File name must be set before calling this method.");
 			if (parentId == null) throw new ApiException(202, "Parent id can not be null when calling this method.");
-			this.fileName.S(fileName);
-			itemId.S(parentId);
+			this.fileName.Set(fileName);
+			itemId.Set(parentId);
 			await pe();
-			item_id = etp.K();
+			item_id = etp.GetText();
 			return item_id;
 		}
 

@@ -38,10 +38,10 @@ namespace CloudStorage
       // The parent Id is read under a key built from itemId followed by "Parent/", not directly
       // under itemId.
       TextBuffer2 parentPath = new TextBuffer2();
-      parentPath.S(itemId);
-      parentPath.v("Parent/");
+      parentPath.Set(itemId);
+      parentPath.Append("Parent/");
 
-      if (await t(parentPath.K(), "Id"))
+      if (await t(parentPath.GetText(), "Id"))
         item.p(I());
     }
 
@@ -126,16 +126,16 @@ namespace CloudStorage
       // into idBuilder.
       await SendBodyAsync(itemId, "Id", idBuilder);
 
-      nameBuilder.S(idBuilder.K());
-      valueBuilder.S(idBuilder.K());
+      nameBuilder.Set(idBuilder.GetText());
+      valueBuilder.Set(idBuilder.GetText());
 
       // Both cut positions come from idBuilder, not from the copy being cut, so they index the Id
       // text as read; the + 1 starts past the '=' found.
       valueBuilder.n(idBuilder.eM('=') + 1, idBuilder.eM(','));
       nameBuilder.C(idBuilder.el('=') + 1);
 
-      permission.n(nameBuilder.K());
-      permission.b(valueBuilder.K());
+      permission.n(nameBuilder.GetText());
+      permission.b(valueBuilder.GetText());
     }
   }
 }

@@ -52,12 +52,12 @@ namespace CloudStorage {
 
 			for (index = 0; index < countBuffer.o(); ++index)
 			{
-				pathBuilder.S(Path);
-				pathBuilder.v("value/[");
+				pathBuilder.Set(Path);
+				pathBuilder.Append("value/[");
 				// Result indices in the path are one-based, so item 0 is addressed as value/[1]/.
-				pathBuilder.M(index + 1);
-				pathBuilder.v("]/");
-				await m(pathBuilder.K(), true);
+				pathBuilder.AppendInt(index + 1);
+				pathBuilder.Append("]/");
+				await m(pathBuilder.GetText(), true);
 			}
 		}
 
@@ -74,11 +74,11 @@ namespace CloudStorage {
 
 			for (index = 0; index < countBuffer.o(); ++index)
 			{
-				pathBuilder.S(Path);
-				pathBuilder.v("value/[");
-				pathBuilder.M(index + 1);
-				pathBuilder.v("]/");
-				await pW(pathBuilder.K());
+				pathBuilder.Set(Path);
+				pathBuilder.Append("value/[");
+				pathBuilder.AppendInt(index + 1);
+				pathBuilder.Append("]/");
+				await pW(pathBuilder.GetText());
 			}
 		}
 
@@ -117,11 +117,11 @@ namespace CloudStorage {
 			for (index = 0; index < resultCount; ++index)
 			{
 				// build the path of the current result item and process it
-				pathBuilder.S("/json/");
-				pathBuilder.v("Results/[");
-				pathBuilder.M(index + 1);
-				pathBuilder.v("]/");
-				await pI(pathBuilder.K());
+				pathBuilder.Set("/json/");
+				pathBuilder.Append("Results/[");
+				pathBuilder.AppendInt(index + 1);
+				pathBuilder.Append("]/");
+				await pI(pathBuilder.GetText());
 			}
 		}
 
@@ -138,11 +138,11 @@ namespace CloudStorage {
 
 			for (index = 0; index < countBuffer.o(); ++index)
 			{
-				pathBuilder.S(Path);
-				pathBuilder.v("value/[");
-				pathBuilder.M(index + 1);
-				pathBuilder.v("]/");
-				await pU(pathBuilder.K());
+				pathBuilder.Set(Path);
+				pathBuilder.Append("value/[");
+				pathBuilder.AppendInt(index + 1);
+				pathBuilder.Append("]/");
+				await pU(pathBuilder.GetText());
 			}
 		}
 
@@ -159,11 +159,11 @@ namespace CloudStorage {
 
 			for (index = 0; index < countBuffer.o(); ++index)
 			{
-				pathBuilder.S(Path);
-				pathBuilder.v("value/[");
-				pathBuilder.M(index + 1);
-				pathBuilder.v("]/");
-				await pA(pathBuilder.K());
+				pathBuilder.Set(Path);
+				pathBuilder.Append("value/[");
+				pathBuilder.AppendInt(index + 1);
+				pathBuilder.Append("]/");
+				await pA(pathBuilder.GetText());
 			}
 		}
 		#endregion Methods 
@@ -189,12 +189,12 @@ namespace CloudStorage {
 				{
 					GenerateTempPath(jx);
 
-					await ProcessFileAsync(jx.K(), true, bodyBuffer, UploadStream);
+					await ProcessFileAsync(jx.GetText(), true, bodyBuffer, UploadStream);
 				}
 				flushed = true;
 
 				// use the size of the temporary file
-				fileSize = GetFileSize(jx.K());
+				fileSize = GetFileSize(jx.GetText());
 			}
 
 			ClearLogs();
@@ -212,9 +212,9 @@ namespace CloudStorage {
 				{
 					// The whole-file hash is computed once and kept across resumed calls until it
 					// is cleared at the end.
-					if (fileHash.W() == 0)
-						L(null, jx.K(), fileHash);
-					await TransferFileAsync(fileSize, bodyBuffer, jx.K());
+					if (fileHash.Length() == 0)
+						L(null, jx.GetText(), fileHash);
+					await TransferFileAsync(fileSize, bodyBuffer, jx.GetText());
 				}
 				else
 				{
@@ -233,8 +233,8 @@ namespace CloudStorage {
 			{
 				// The temporary file is removed only after the transfer finished without throwing;
 				// an exception leaves it for a resume.
-				DeleteFileQuietly(jx.K());
-				jx.D();
+				DeleteFileQuietly(jx.GetText());
+				jx.Clear();
 			}
 
 			ResetRequestState();
@@ -242,8 +242,8 @@ namespace CloudStorage {
 			// Per-upload state is reset so the next upload starts with empty hashes, size zero and
 			// no finished flag.
 			eth.l();
-			chunkHash.D();
-			fileHash.D();
+			chunkHash.Clear();
+			fileHash.Clear();
 
 			uploadFinished = false;
 

@@ -15,19 +15,19 @@ namespace CloudStorage
 			TextBuffer2 urlBuffer=new TextBuffer2();
 			TextBuffer2 methodBuffer=new TextBuffer2();
 			// Runs only while baseUrl.W() is 0, and v(false) is awaited first when I() is false.
-			if (oauthHelper.x() && baseUrl.W()==0) {
+			if (oauthHelper.x() && baseUrl.Length()==0) {
 				if (!oauthHelper.I()) {
 					await oauthHelper.v(false);
 				}
-				ics.S(oauthHelper.M());
+				ics.Set(oauthHelper.M());
 				ics.T();
-				StoreBaseValue(ics.K());
+				StoreBaseValue(ics.GetText());
 			}
 			ResetBuffersForStatus(operation);
 			BuildUrl(operation,urlBuffer);
 			await RunRequestAsync(operation);
 			SetHttpMethod(operation,methodBuffer);
-			await SendRequestAsync(methodBuffer,urlBuffer.K());
+			await SendRequestAsync(methodBuffer,urlBuffer.GetText());
 			int op=operation;
 			switch (op) {
 				case 1:

@@ -103,7 +103,7 @@ namespace CloudStorage {
     private void SetTransferSize(long length) { BeginProgress(length); }
     /// <summary>A download's and a custom request's answer (SendRequest) are kept for their caller; the others are
     /// dropped once read.</summary>
-    private bool keepResponse { get { return downloading || customMethod.W() > 0; } }
+    private bool keepResponse { get { return downloading || customMethod.Length() > 0; } }
     private bool downloading;
     private void ResetResponse() { FlushBuffer(); }
     private void FinishRequest() { LogTransfer(); }
@@ -148,7 +148,7 @@ namespace CloudStorage {
     internal async Task ListItemsAsync(string folderId) {
       pd();
       if (folderId == null) throw new ApiException(202, "Folder id can not be null when calling this method.");
-      itemId.S(folderId);
+      itemId.Set(folderId);
       await ExecuteCommandAsync(6);
     }
 
@@ -156,8 +156,8 @@ namespace CloudStorage {
     internal async Task GetItemInfoAsync(string id) {
       pd();
       jy(id, "Item id must be set before calling this method.");
-      itemId.S(id);
-      itemPath.D();
+      itemId.Set(id);
+      itemPath.Clear();
       await ExecuteCommandAsync(5);
     }
 
@@ -168,7 +168,7 @@ namespace CloudStorage {
     internal async Task DownloadFileAsync(string id) {
       pd();
       jy(id, "Item id must be set before calling this method.");
-      itemId.S(id);
+      itemId.Set(id);
       bodyBuffer.l();
       BeginTransfer(true);
       downloading = true;
@@ -185,7 +185,7 @@ namespace CloudStorage {
     internal async Task DeleteItemAsync(string id) {
       pd();
       jy(id, "Item id must be set before calling this method.");
-      itemId.S(id);
+      itemId.Set(id);
       await ExecuteCommandAsync(3);
     }
 

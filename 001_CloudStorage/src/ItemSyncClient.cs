@@ -133,42 +133,42 @@ namespace CloudStorage
 			iS(1);
 			this.LX("application/json");
 			shareSettings.C();
-			permissionMessage.D();
+			permissionMessage.Clear();
 			sessionInfo.v();
 			requestOptions.C();
-			subdomain.D();
+			subdomain.Clear();
 			shareItems.Clear();
 			entityList.Clear();
-			userListType.D();
+			userListType.Clear();
 			linkList.Clear();
-			primaryItemId.D();
+			primaryItemId.Clear();
 			noteList.Clear();
-			folderId2.D();
-			emailAddress.D();
-			subject.D();
-			this.messageBody.D();
-			sessionToken.D();
-			itemId.D();
-			folderId.D();
-			emailAddress2.D();
-			linkId.D();
-			uploadId.D();
-			userId.D();
-			tempPath.D();
-			fallbackItemId.D();
-			resolvedPath.D();
-			fileName.D();
+			folderId2.Clear();
+			emailAddress.Clear();
+			subject.Clear();
+			this.messageBody.Clear();
+			sessionToken.Clear();
+			itemId.Clear();
+			folderId.Clear();
+			emailAddress2.Clear();
+			linkId.Clear();
+			uploadId.Clear();
+			userId.Clear();
+			tempPath.Clear();
+			fallbackItemId.Clear();
+			resolvedPath.Clear();
+			fileName.Clear();
 			shareBody.l();
 			bodyBuffer.l();
 			checksumBuffer.l();
-			chunkHash.D();
-			this.fileHash.D();
-			this.customMethod.D();
-			itemPath.D();
-			searchQuery.D();
-			customPath.D();
-			label.D();
-			baseUrl.D();
+			chunkHash.Clear();
+			this.fileHash.Clear();
+			this.customMethod.Clear();
+			itemPath.Clear();
+			searchQuery.Clear();
+			customPath.Clear();
+			label.Clear();
+			baseUrl.Clear();
 			// The authorize endpoint is set again here, so a reset restores the same endpoint the
 			// constructor set.
 			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
@@ -193,23 +193,23 @@ namespace CloudStorage
 		}
 		public string GetAccountSubdomain()
 		{
-			return subdomain.K();
+			return subdomain.GetText();
 		}
 		public void SetAccountSubdomain(string aa)
 		{
-			subdomain.S(aa);
+			subdomain.Set(aa);
 		}
 		public void SetBaseUrl(string aa)
 		{
 			// GB receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
 			// that same processed value.
-			baseUrl.S(aa);
+			baseUrl.Set(aa);
 			baseUrl.T();
-			GB(baseUrl.K());
+			GB(baseUrl.GetText());
 		}
 		public string GetBaseUrl()
 		{
-			return baseUrl.K();
+			return baseUrl.GetText();
 		}
 		public ObjectList2 GetShareItems()
 		{
@@ -237,11 +237,11 @@ namespace CloudStorage
 		public string GetAuthorizeUrl()
 		{
 			// The value is held in primaryItemId, which status 7 and ResetState both clear.
-			return primaryItemId.K();
+			return primaryItemId.GetText();
 		}
 		public void SetAuthorizeUrl(string aa)
 		{
-			primaryItemId.S(aa);
+			primaryItemId.Set(aa);
 		}
 		public int GetRetryCount()
 		{
@@ -302,7 +302,7 @@ namespace CloudStorage
 			{
 				aa
 			});
-			throw new ApiException(202, ad.K());
+			throw new ApiException(202, ad.GetText());
 		}
 		/// <summary>
 		/// Linear scan that returns the first match, so with duplicate ids the earlier entry wins.
@@ -344,7 +344,7 @@ namespace CloudStorage
 		{
 			// The check runs on the current subdomain, so SetAccountSubdomain must come before any
 			// operation that calls this.
-			jy(subdomain.K(), "AccountSubdomain must be specified before performing this operation.");
+			jy(subdomain.GetText(), "AccountSubdomain must be specified before performing this operation.");
 		}
 		private void ComputeMd5(ByteBuffer2 aa, string ab, TextBuffer2 ad)
 		{
@@ -362,11 +362,11 @@ namespace CloudStorage
 			case 2:
 			case 8:
 			case 16:
-				tempPath.D();
+				tempPath.Clear();
 				return;
 			case 7:
-				fallbackItemId.D();
-				primaryItemId.D();
+				fallbackItemId.Clear();
+				primaryItemId.Clear();
 				return;
 			case 9:
 				bodyBuffer.l();
@@ -375,7 +375,7 @@ namespace CloudStorage
 			case 29:
 			case 30:
 			case 31:
-				uploadId.D();
+				uploadId.Clear();
 				return;
 			case 28:
 				totalBytes = 0L;

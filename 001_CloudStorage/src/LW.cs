@@ -275,17 +275,17 @@ namespace CloudStorage
 				}
 				if ((buffer.eQ(("GET "))))
 				{
-					if ((((buffer.W() > 5) && (buffer.b(" ", 5) >= 0))))
+					if ((((buffer.Length() > 5) && (buffer.b(" ", 5) >= 0))))
 					{
 						buffer.n(4, buffer.ea(" "));
-						await this.client.PostFormAsync(clientId, buffer.K());
+						await this.client.PostFormAsync(clientId, buffer.GetText());
 					}
 					else
 					{
 						return;
 					}
 				}
-				buffer.D();
+				buffer.Clear();
 			}
 		}
 		protected internal override bool HasConnectionSlot()

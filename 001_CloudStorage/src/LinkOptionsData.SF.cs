@@ -6,18 +6,18 @@ namespace CloudStorage {
 	/// v max downloads, Y total downloads, o notify on use.</summary>
 	internal sealed partial class LinkOptionsData {
 		public void C() { Reset(); }
-		public void n(string value) { text1.S(value); }
-		public string J() { return text1.K(); }
-		public void XH(string value) { text2.S(value); }
-		public string x() { return text2.K(); }
-		public void J(string value) { text3.S(value); }
-		public string S() { return text3.K(); }
-		public string GetTitle() { return text3.K(); }
-		public void q(string value) { text4.S(value); }
-		public string n() { return text4.K(); }
-		public void a(string value) { text5.S(value); }
-		public string r() { return text5.K(); }
-		public string GetExpirationDate() { return text5.K(); }
+		public void n(string value) { text1.Set(value); }
+		public string J() { return text1.GetText(); }
+		public void XH(string value) { text2.Set(value); }
+		public string x() { return text2.GetText(); }
+		public void J(string value) { text3.Set(value); }
+		public string S() { return text3.GetText(); }
+		public string GetTitle() { return text3.GetText(); }
+		public void q(string value) { text4.Set(value); }
+		public string n() { return text4.GetText(); }
+		public void a(string value) { text5.Set(value); }
+		public string r() { return text5.GetText(); }
+		public string GetExpirationDate() { return text5.GetText(); }
 		public void H(int value) { int1 = value; }
 		public int q() { return int1; }
 		public int GetAccessLevel() { return int1; }

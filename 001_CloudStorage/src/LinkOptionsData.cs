@@ -23,11 +23,11 @@ namespace CloudStorage
 			this.flag2=false;
 			this.int3=0;
 			this.int4=0;
-			this.text1.D();
-			this.text2.D();
-			this.text3.D();
-			this.text4.D();
-			this.text5.D();
+			this.text1.Clear();
+			this.text2.Clear();
+			this.text3.Clear();
+			this.text4.Clear();
+			this.text5.Clear();
 		}
 		public int GetInt1() {
 			return this.int1;
@@ -36,22 +36,22 @@ namespace CloudStorage
 			this.int1 = value;
 		}
 		public string GetText1() {
-			return this.text1.K();
+			return this.text1.GetText();
 		}
 		public void SetText1(string value) {
-			this.text1.S(value);
+			this.text1.Set(value);
 		}
 		public string GetText2() {
-			return this.text2.K();
+			return this.text2.GetText();
 		}
 		public void SetText2(string value) {
-			this.text2.S(value);
+			this.text2.Set(value);
 		}
 		public string GetText3() {
-			return this.text3.K();
+			return this.text3.GetText();
 		} 
 		public void SetText3(string value) {
-			this.text3.S(value);
+			this.text3.Set(value);
 		}
 		public bool GetFlag1() {
 			return this.flag1;
@@ -72,10 +72,10 @@ namespace CloudStorage
 			this.flag2=value;
 		}
 		public string GetText4() {
-			return this.text4.K();
+			return this.text4.GetText();
 		}
 		public void SetText4(string value) {
-			this.text4.S(value);
+			this.text4.Set(value);
 		}
 		public int GetInt3() {
 			return this.int3;
@@ -90,10 +90,10 @@ namespace CloudStorage
 			this.int4=value;
 		}
 		public string GetText5() {
-			return this.text5.K();
+			return this.text5.GetText();
 		}
 		public void SetText5(string value) {
-			this.text5.S(value);
+			this.text5.Set(value);
 		}
 		public Object Clone() {
 			return this.MemberwiseClone();

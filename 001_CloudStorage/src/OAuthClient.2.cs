@@ -285,34 +285,34 @@ namespace CloudStorage {
 
 			TextBuffer2 FormBody = new TextBuffer2();
 
-			FormBody.v("grant_type=password");
+			FormBody.Append("grant_type=password");
 			// When Username is set, P goes out as client_id. Otherwise P itself is sent as the
 			// username.
 			if (this.Username.Length > 0) {
-				FormBody.v("&client_id=");
+				FormBody.Append("&client_id=");
 				FormBody.eO(this.P);
-				FormBody.v("&username=");
+				FormBody.Append("&username=");
 				FormBody.eO(this.Username);
 			} else {
-				FormBody.v("&username=");
+				FormBody.Append("&username=");
 				FormBody.eO(this.P);
 			}
-			FormBody.v("&password=");
+			FormBody.Append("&password=");
 			FormBody.eO(this.hdq);
 			if (this.f.Length > 0) {
-				FormBody.v("&scope=");
+				FormBody.Append("&scope=");
 				FormBody.eO(this.f);
 			}
 			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.U(); FieldIndex++) {
-				FormBody.v("&");
-				FormBody.v(this.FormVarNames.U(FieldIndex));
-				FormBody.v("=");
+				FormBody.Append("&");
+				FormBody.Append(this.FormVarNames.U(FieldIndex));
+				FormBody.Append("=");
 				FormBody.eO(this.FormVarValues.U(FieldIndex));
 			}
 			try {
 				this.ir((this.Username.Length > 0) ? this.Username : this.P);
 				this.@in(this.hdq);
-				await this.PostFormAsync(this.hds, FormBody.K(),true);
+				await this.PostFormAsync(this.hds, FormBody.GetText(),true);
 			}
 			finally {
 				this.ir("");

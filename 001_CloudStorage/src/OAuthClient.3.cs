@@ -144,10 +144,10 @@ internal partial class OAuthClient: HttpRequestSender {
         return fK("verification_url");
 
       }
-      buffer.S(O);
+      buffer.Set(O);
       // Parameters are appended with '&' when ServerAuthURL already carries a query string,
       // otherwise with '?'.
-      buffer.r(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
+      buffer.Append(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
       M("client_id", P);
       if (StringUtil2.VH(heg)) M("response_type", fg(1) ? "token" : "code");
       else M("response_type", heg);
@@ -164,7 +164,7 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       // Admin consent uses a fixed endpoint and sends only client id, redirect and state plus
       // flagged extra parameters.
-      buffer.S("https://login.microsoftonline.com/common/adminconsent?");
+      buffer.Set("https://login.microsoftonline.com/common/adminconsent?");
       M("client_id", P);
       M("redirect_uri", redirectUri);
       M("state", w);
@@ -173,14 +173,14 @@ internal partial class OAuthClient: HttpRequestSender {
       header = (HttpHeader)hdr[index];
       if (header.GetFlag()) {
         buffer.eO(header.x());
-        buffer.r('=');
+        buffer.Append('=');
         buffer.eO(header.I());
-        buffer.r('&');
+        buffer.Append('&');
       }
     }
     // Drops the trailing separator; at least one '&' or '?' has always been written.
-    buffer.et(buffer.W() - 1);
-    url = buffer.K();
+    buffer.et(buffer.Length() - 1);
+    url = buffer.GetText();
 
     return url;
   }
@@ -230,15 +230,15 @@ internal partial class OAuthClient: HttpRequestSender {
   }
   private async Task ClientCredentialsGrantAsync() {
     TextBuffer2 body = new TextBuffer2();
-    body.v("grant_type=client_credentials");
+    body.Append("grant_type=client_credentials");
     if (f.Length > 0) {
-      body.v("&scope=");
+      body.Append("&scope=");
       body.eO(f);
     }
     for (int index = 0; index < FormVarNames.U(); index++) {
-      body.v("&");
-      body.v(FormVarNames.U(index));
-      body.v("=");
+      body.Append("&");
+      body.Append(FormVarNames.U(index));
+      body.Append("=");
       body.eO(FormVarValues.U(index));
     }
     // The client credentials are set just for this request and cleared in finally so later
@@ -246,7 +246,7 @@ internal partial class OAuthClient: HttpRequestSender {
     try {
       ir(P);
       @in(hdq);
-      await e(hds, body.K(), true);
+      await e(hds, body.GetText(), true);
     }
     finally {
       ir("");

@@ -292,17 +292,17 @@ namespace CloudStorage {
 
             TextBuffer2 body;
             body = new TextBuffer2();
-            body.v("client_id=");
+            body.Append("client_id=");
             body.eO(this.P);
             if ((OAuthClient.fD(this.f) == false))
             {
-                body.v("&scope=");
+                body.Append("&scope=");
                 body.eO(this.f);
             }
 
             // The reply fields read below must come from this request, so they are read only after
             // it completes.
-            await this.e(this.O, body.K(), true);
+            await this.e(this.O, body.GetText(), true);
             this.hdn = this.fK("device_code");
             this.Y(this.fK("expires_in"));
             string interval;
@@ -333,18 +333,18 @@ namespace CloudStorage {
 
             TextBuffer2 body;
             body = new TextBuffer2();
-            body.v("code=");
+            body.Append("code=");
             body.eO(this.hdn);
-            body.v("&client_id=");
+            body.Append("&client_id=");
             body.eO(this.P);
             if ((OAuthClient.fD(this.hdq) == false))
             {
-                body.v("&client_secret=");
+                body.Append("&client_secret=");
                 body.eO(this.hdq);
             }
 
-            body.v("&grant_type=");
-            body.v(this.DeviceGrantType);
+            body.Append("&grant_type=");
+            body.Append(this.DeviceGrantType);
             string error;
             error = "authorization_pending";
             // error starts as "authorization_pending" only so the first pass enters the loop.
@@ -358,7 +358,7 @@ namespace CloudStorage {
                 await this.fn(this.PollingInterval);
                 this.c = (this.c - this.PollingInterval);
                 // The same body is sent on every poll.
-                await this.e(this.hds, body.K(), false);
+                await this.e(this.hds, body.GetText(), false);
                 error = this.fK("error");
             }
 
@@ -404,21 +404,21 @@ namespace CloudStorage {
             {
                 if ((this.JwtServiceProvider == 1))
                 {
-                    body.v("scope=");
+                    body.Append("scope=");
                     body.eO(this.f);
-                    body.v("&client_id=");
+                    body.Append("&client_id=");
                     body.eO(this.P);
-                    body.v("&client_assertion_type=");
+                    body.Append("&client_assertion_type=");
                     body.eO("urn:ietf:params:oauth:client-assertion-type:jwt-bearer");
-                    body.v("&client_assertion=");
+                    body.Append("&client_assertion=");
                     body.eO(this.y);
-                    body.v("&grant_type=client_credentials");
+                    body.Append("&grant_type=client_credentials");
                 }
                 else if ((this.JwtServiceProvider == 0))
                 {
-                    body.v("grant_type=");
+                    body.Append("grant_type=");
                     body.eO("urn:ietf:params:oauth:grant-type:jwt-bearer");
-                    body.v("&assertion=");
+                    body.Append("&assertion=");
                     body.eO(this.y);
                 }
 
@@ -427,18 +427,18 @@ namespace CloudStorage {
             {
                 if ((isRefresh == true))
                 {
-                    body.v("refresh_token=");
+                    body.Append("refresh_token=");
                     body.eO(this.L);
                 }
                 else
                 {
-                    body.v("code=");
+                    body.Append("code=");
                     body.eO(this.hdn);
                     // IncludeEmptyRedirectUri makes an empty redirect_uri= field go out. Without
                     // it an empty redirect URI is left out of the body altogether.
                     if ((this.redirectUri.Length > 0 || this.IncludeEmptyRedirectUri))
                     {
-                        body.v("&redirect_uri=");
+                        body.Append("&redirect_uri=");
                         body.eO(this.redirectUri);
                     }
 
@@ -455,11 +455,11 @@ namespace CloudStorage {
                 }
                 else
                 {
-                    body.v("&client_id=");
+                    body.Append("&client_id=");
                     body.eO(this.P);
                     if ((OAuthClient.fD(this.hdq) == false))
                     {
-                        body.v("&client_secret=");
+                        body.Append("&client_secret=");
                         body.eO(this.hdq);
                     }
 
@@ -470,11 +470,11 @@ namespace CloudStorage {
                 // here.
                 if ((this.grantMode == 0 && this.CodeChallengeMethod != 0))
                 {
-                    body.v("&code_verifier=");
+                    body.Append("&code_verifier=");
                     body.eO(this.XL);
                 }
 
-                body.v(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
+                body.Append(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
             }
 
             // When both Office 365 settings are present and fh() is empty, the discovery address
@@ -490,13 +490,13 @@ namespace CloudStorage {
             int index;
             for (index = 0; (index < this.FormVarNames.U()); index = (index + 1))
             {
-                body.v("&");
-                body.v(this.FormVarNames.U(index));
-                body.v("=");
+                body.Append("&");
+                body.Append(this.FormVarNames.U(index));
+                body.Append("=");
                 body.eO(this.FormVarValues.U(index));
             }
 
-            await this.e(this.hds, body.K(), true);
+            await this.e(this.hds, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
             // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
             if ((isRefresh == false && OAuthClient.fD(this.hdm) == false && OAuthClient.fD(this.Office365ServiceCapability) == false && OAuthClient.fD(this.Office365ServiceApiVersion) == false))

@@ -6,10 +6,10 @@ namespace CloudStorage {
 	/// e delete, a manage, n notify on upload, S notify on download, J is owner.</summary>
 	internal sealed partial class PermissionOptionsData {
 		public void v() { Reset(); }
-		public void b(string value) { text1.S(value); }
-		public string r() { return text1.K(); }
-		public void n(string value) { text2.S(value); }
-		public string b() { return text2.K(); }
+		public void b(string value) { text1.Set(value); }
+		public string r() { return text1.GetText(); }
+		public void n(string value) { text2.Set(value); }
+		public string b() { return text2.GetText(); }
 		public void a(bool value) { flag1 = value; }
 		public bool l() { return flag1; }
 		public void e(bool value) { flag2 = value; }

@@ -26,8 +26,8 @@ namespace CloudStorage
 			flag6=false;
 			this.flag7=false;
 			this.flag8=false;
-			text1.D();
-			text2.D();
+			text1.Clear();
+			text2.Clear();
 		}
 		public bool GetFlag1() {
 			return this.flag1;
@@ -78,16 +78,16 @@ namespace CloudStorage
 			this.flag8=value;
 		}
 		public string GetText1() {
-			return this.text1.K();
+			return this.text1.GetText();
 		}
 		public void SetText1(string value) {
-			this.text1.S(value);
+			this.text1.Set(value);
 		}
 		public string GetText2() {
-			return this.text2.K();
+			return this.text2.GetText();
 		}
 		public void SetText2(string value) {
-			this.text2.S(value);
+			this.text2.Set(value);
 		}
 		public Object Clone() {
 			return this.MemberwiseClone();

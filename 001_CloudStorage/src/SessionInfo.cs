@@ -32,11 +32,11 @@ namespace CloudStorage
     public void Reset()
     {
       this.requestStartTime = 0L;
-      this.userAgent.D();
-      this.accept.D();
-      this.httpMethod.D();
-      this.endpoint.D();
-      this.token.D();
+      this.userAgent.Clear();
+      this.accept.Clear();
+      this.httpMethod.Clear();
+      this.endpoint.Clear();
+      this.token.Clear();
       this.responseTime = 0L;
       this.statusCode = 0;
       this.retryDelay = 0L;
@@ -48,25 +48,25 @@ namespace CloudStorage
 
     public void SetRequestStartTime(long c) => this.requestStartTime = c;
 
-    public string GetUserAgent() => this.userAgent.K();
+    public string GetUserAgent() => this.userAgent.GetText();
 
-    public void SetUserAgent(string c) => this.userAgent.S(c);
+    public void SetUserAgent(string c) => this.userAgent.Set(c);
 
-    public string GetAccept() => this.accept.K();
+    public string GetAccept() => this.accept.GetText();
 
-    public void SetAccept(string c) => this.accept.S(c);
+    public void SetAccept(string c) => this.accept.Set(c);
 
-    public string GetHttpMethod() => this.httpMethod.K();
+    public string GetHttpMethod() => this.httpMethod.GetText();
 
-    public void SetHttpMethod(string c) => this.httpMethod.S(c);
+    public void SetHttpMethod(string c) => this.httpMethod.Set(c);
 
-    public string GetEndpoint() => this.endpoint.K();
+    public string GetEndpoint() => this.endpoint.GetText();
 
-    public void SetEndpoint(string c) => this.endpoint.S(c);
+    public void SetEndpoint(string c) => this.endpoint.Set(c);
 
-    public string GetToken() => this.token.K();
+    public string GetToken() => this.token.GetText();
 
-    public void SetToken(string c) => this.token.S(c);
+    public void SetToken(string c) => this.token.Set(c);
 
     public long GetResponseTime() => this.responseTime;
 

@@ -38,8 +38,8 @@ namespace CloudStorage {
 		public static void C(string name, TextBuffer2 url) {
 			string[] parts = (name ?? "").Split('/');
 			for (int i = 0; i < parts.Length; i++) {
-				if (i > 0) url.r('/');
-				url.v(Uri.EscapeDataString(parts[i]));
+				if (i > 0) url.Append('/');
+				url.Append(Uri.EscapeDataString(parts[i]));
 			}
 		}
 
@@ -92,7 +92,7 @@ namespace CloudStorage {
 				q.Value.Sort(StringComparer.Ordinal);
 				s.Append('\n').Append(q.Key).Append(':').Append(string.Join(",", q.Value.ToArray()));
 			}
-			output.S("SharedKey " + account + ":" + Sign(s.ToString()));
+			output.Set("SharedKey " + account + ":" + Sign(s.ToString()));
 		}
 
 		/// <summary>The signature of a service SAS (version 2018-03-28) for a resource of a service ("blob", "file"):
@@ -113,7 +113,7 @@ namespace CloudStorage {
 			s.Append(Param(queryParams, "rsce")).Append('\n');
 			s.Append(Param(queryParams, "rscl")).Append('\n');
 			s.Append(Param(queryParams, "rsct"));
-			output.S(Sign(s.ToString()));
+			output.Set(Sign(s.ToString()));
 		}
 
 		private string Sign(string stringToSign) {

@@ -99,34 +99,34 @@ namespace CloudStorage {
 			key = Hmac(key, service);
 			key = Hmac(key, "aws4_request");
 			string signature = Hex(Hmac(key, stringToSign));
-			authorization.S("AWS4-HMAC-SHA256 Credential=" + accessKey + "/" + scope + ", SignedHeaders=" + signedHeaders + ", Signature=" + signature);
+			authorization.Set("AWS4-HMAC-SHA256 Credential=" + accessKey + "/" + scope + ", SignedHeaders=" + signedHeaders + ", Signature=" + signature);
 		}
 
 		/// <summary>Appends value URI-encoded as one path segment or query part (RFC 3986 unreserved chars kept).</summary>
 		public static void W(string value, TextBuffer2 output) {
-			output.v(Encode(value));
+			output.Append(Encode(value));
 		}
 
 		/// <summary>result = the raw SHA-256 digest of the raw text of data.</summary>
 		public static void r(TextBuffer2 data, TextBuffer2 result) {
-			result.D();
-			result.n(Sha256(TextFormat.RawBytes(data.K())));
+			result.Clear();
+			result.n(Sha256(TextFormat.RawBytes(data.GetText())));
 		}
 
 		/// <summary>result = the lower-case hex of the raw text of data.</summary>
 		public static void I(TextBuffer2 data, TextBuffer2 result) {
-			result.S(Hex(TextFormat.RawBytes(data.K())));
+			result.Set(Hex(TextFormat.RawBytes(data.GetText())));
 		}
 
 		/// <summary>result = the raw bytes of the hex text in data.</summary>
 		public static void U(TextBuffer2 hex, TextBuffer2 result) {
-			result.D();
-			result.n(TextFormat.FromHex(hex.K()));
+			result.Clear();
+			result.n(TextFormat.FromHex(hex.GetText()));
 		}
 
 		/// <summary>result = the lower-case hex SHA-256 of the raw text of data.</summary>
 		public static void S(TextBuffer2 data, TextBuffer2 result) {
-			result.S(Hex(Sha256(TextFormat.RawBytes(data.K()))));
+			result.Set(Hex(Sha256(TextFormat.RawBytes(data.GetText()))));
 		}
 
 		private static string Encode(string value) {

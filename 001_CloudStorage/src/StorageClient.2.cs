@@ -45,7 +45,7 @@ namespace CloudStorage {
     /// the resumable-upload clear step and reset by Reset and by initialization.
     /// </summary>
     private void BuildRequestUrl(string aa, TextBuffer2 ab) {
-      ab.S(aa);
+      ab.Set(aa);
       ab.I();
       int i;
       if(!isRefreshing) {
@@ -67,23 +67,23 @@ namespace CloudStorage {
         TextBuffer2 value = new TextBuffer2();
         int k;
         for(k = 0; (k < qsPairs.U()); k = (k + 1)) {
-          name.S(qsPairs.U(k));
+          name.Set(qsPairs.U(k));
           int j = name.eM('=');
           // A pair whose '=' sits at position 0 with text after it has no name and is dropped. A
           // pair with no '=', or with '=' as its last character, takes the else branch and keeps
           // the whole pair text as its name.
-          if((j >= 0) && (j < (name.W() - 1))) {
+          if((j >= 0) && (j < (name.Length() - 1))) {
             // query param exists
             if(j > 0) {
-              value.S(name.ek((j + 1))); //get value
+              value.Set(name.ek((j + 1))); //get value
               name.n(0, j);
             } else {
               continue;
             }
           } else {
-            value.D();
+            value.Clear();
           }
-          AddHeader(name.K(), value.K());
+          AddHeader(name.GetText(), value.GetText());
         }
       }
 
@@ -92,9 +92,9 @@ namespace CloudStorage {
         QueryParam prm = ((QueryParam)(this.AdditionalHeaders[i]));
         // The first parameter is preceded by '?' and every later one by '&'. For example, two
         // parameters a and b give "?a=1&b=2" after the base address.
-        ab.r(((i > 0) ? ('&') : ('?')));
+        ab.Append(((i > 0) ? ('&') : ('?')));
         ab.eO(prm.x());
-        ab.r('=');
+        ab.Append('=');
         ab.eO(prm.I());
       }
     }
@@ -170,12 +170,12 @@ namespace CloudStorage {
             this.session.LX("application/json");
             this.session.iS(1);
             this.session.pageMetadata.U();
-            this.session.tempBuilder.D();
-            this.session.urlBuilder.D();
-            this.session.queryBuilder.S("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
-            this.session.defaultResourceFields.S("content_created_at,content_modified_at,created_at,created_by,description,etag,expires_at,file_version,id,item_status,modified_at,modified_by,name,owned_by,parent,purged_at,sha1,shared_link,size,sync_state,tags,trashed_at,type");
+            this.session.tempBuilder.Clear();
+            this.session.urlBuilder.Clear();
+            this.session.queryBuilder.Set("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
+            this.session.defaultResourceFields.Set("content_created_at,content_modified_at,created_at,created_by,description,etag,expires_at,file_version,id,item_status,modified_at,modified_by,name,owned_by,parent,purged_at,sha1,shared_link,size,sync_state,tags,trashed_at,type");
             this.session.metadataItems.Clear();
-            this.session.bodyBuilder.D();
+            this.session.bodyBuilder.Clear();
             // The fields before this await are reset even if it fails. Everything after it,
             // including the token endpoint setup, runs only once it completes without error; on
             // failure GetResult throws and the task faults with those fields untouched.
@@ -198,17 +198,17 @@ namespace CloudStorage {
           this.session.folderItems.Clear();
           this.session.webhookList.Clear();
           this.session.thumbnailBytes.l();
-          this.session.fileName.D();
-          this.session.sessionEndpointsStatus.D();
-          this.session.linkBuilder.D();
-          this.session.description.D();
-          this.session.pendingBuilder.D();
-          this.session.scratchBuilder.D();
-          this.session.clientModifiedTime.D();
-          this.session.sessionExpiresAt.D();
-          this.session.sessionTimestamp.D();
-          this.session.fieldList.D();
-          this.session.userAgentBuilder.D();
+          this.session.fileName.Clear();
+          this.session.sessionEndpointsStatus.Clear();
+          this.session.linkBuilder.Clear();
+          this.session.description.Clear();
+          this.session.pendingBuilder.Clear();
+          this.session.scratchBuilder.Clear();
+          this.session.clientModifiedTime.Clear();
+          this.session.sessionExpiresAt.Clear();
+          this.session.sessionTimestamp.Clear();
+          this.session.fieldList.Clear();
+          this.session.userAgentBuilder.Clear();
           this.session.tokenManager.g("https://app.box.com/api/oauth2/authorize", "https://api.box.com/oauth2/token", "");
         } catch(Exception exception) {
           this.state = -2;
@@ -363,16 +363,16 @@ namespace CloudStorage {
               result = this.session.pageMetadata.S().ToString() ?? "";
             } else if(this.query.H("ClientCreatedTime")) {
               if(this.query.a()) {
-                result = this.session.scratchBuilder.K();
+                result = this.session.scratchBuilder.GetText();
               } else {
-                this.session.scratchBuilder.S(this.query.U());
+                this.session.scratchBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ClientModifiedTime")) {
               if(this.query.a()) {
-                result = this.session.clientModifiedTime.K();
+                result = this.session.clientModifiedTime.GetText();
               } else {
-                this.session.clientModifiedTime.S(this.query.U());
+                this.session.clientModifiedTime.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("CreateLinkAccess")) {
@@ -391,30 +391,30 @@ namespace CloudStorage {
               }
             } else if(this.query.H("CreateLinkExpiration")) {
               if(this.query.a()) {
-                result = this.session.tempBuilder.K();
+                result = this.session.tempBuilder.GetText();
               } else {
-                this.session.tempBuilder.S(this.query.U());
+                this.session.tempBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("CreateLinkPassword")) {
               if(this.query.a()) {
-                result = this.session.urlBuilder.K();
+                result = this.session.urlBuilder.GetText();
               } else {
-                this.session.urlBuilder.S(this.query.U());
+                this.session.urlBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("DefaultAccountFields")) {
               if(this.query.a()) {
-                result = this.session.queryBuilder.K();
+                result = this.session.queryBuilder.GetText();
               } else {
-                this.session.queryBuilder.S(this.query.U());
+                this.session.queryBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("DefaultResourceFields")) {
               if(this.query.a()) {
-                result = this.session.defaultResourceFields.K();
+                result = this.session.defaultResourceFields.GetText();
               } else {
-                this.session.defaultResourceFields.S(this.query.U());
+                this.session.defaultResourceFields.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("HashSimpleUploads")) {
@@ -440,9 +440,9 @@ namespace CloudStorage {
               }
             } else if(this.query.H("MetadataUpdateOrder")) {
               if(this.query.a()) {
-                result = this.session.bodyBuilder.K();
+                result = this.session.bodyBuilder.GetText();
               } else {
-                this.session.bodyBuilder.S(this.query.U());
+                this.session.bodyBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ResourceClientCreatedTime") && this.query.a()) {
@@ -491,9 +491,9 @@ namespace CloudStorage {
               result = ((FileRequestOptions)this.session.webhookList[this.sharedLinkIndex]).bm();
             } else if(this.query.H("RetryAfter")) {
               if(this.query.a()) {
-                result = this.session.linkBuilder.K();
+                result = this.session.linkBuilder.GetText();
               } else {
-                this.session.linkBuilder.S(this.query.U());
+                this.session.linkBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ThumbnailFormat")) {
@@ -511,7 +511,7 @@ namespace CloudStorage {
                 result = "";
               }
             } else if(this.query.H("UploadExpDate") && this.query.a()) {
-              result = this.session.sessionExpiresAt.K();
+              result = this.session.sessionExpiresAt.GetText();
             } else if(this.query.H("UploadFragmentSize") || this.query.H("FragmentSize")) {
               if(this.query.a()) {
                 result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
@@ -520,16 +520,16 @@ namespace CloudStorage {
               }
             } else if(this.query.H("UploadTempFile")) {
               if(this.query.a()) {
-                result = this.session.pendingBuilder.K();
+                result = this.session.pendingBuilder.GetText();
               } else {
-                this.session.pendingBuilder.S(this.query.U());
+                this.session.pendingBuilder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("VersionId")) {
               if(this.query.a()) {
-                result = this.session.sessionTimestamp.K();
+                result = this.session.sessionTimestamp.GetText();
               } else {
-                this.session.sessionTimestamp.S(this.query.U());
+                this.session.sessionTimestamp.Set(this.query.U());
                 result = "";
               }
             } else if(this.session.tokenManager != null && this.session.tokenManager.r(this.query)) {
@@ -620,11 +620,11 @@ namespace CloudStorage {
         try {
           TaskAwaiter awaiter;
           if(num != 0) {
-            this.session.CheckNotEmpty(this.session.sessionEndpointsStatus.K(), "ResumeURL must be set before calling this method.");
+            this.session.CheckNotEmpty(this.session.sessionEndpointsStatus.GetText(), "ResumeURL must be set before calling this method.");
             // This makes BuildRequestUrl leave out folderItems for this request. It stays true
             // until Reset or initialization, including when the send fails.
             this.session.isRefreshing = true;
-            awaiter = this.session.SendRequestAsync2(this.session.sessionEndpointsStatus.K(), 6, "", false).GetAwaiter();
+            awaiter = this.session.SendRequestAsync2(this.session.sessionEndpointsStatus.GetText(), 6, "", false).GetAwaiter();
             if(!awaiter.IsCompleted) {
               num = this.state = 0;
               this.awaiter = awaiter;
@@ -640,8 +640,8 @@ namespace CloudStorage {
           awaiter.GetResult();
           // This runs only after the send succeeds. On failure the resume address, expiry and
           // start byte are kept. On success they return to the same defaults initialization uses.
-          this.session.sessionEndpointsStatus.D();
-          this.session.sessionExpiresAt.D();
+          this.session.sessionEndpointsStatus.Clear();
+          this.session.sessionExpiresAt.Clear();
           this.session.StartByte = 0L;
           ((TransferBase)this.session).FragmentBufferSize = -1;
         } catch(Exception exception) {

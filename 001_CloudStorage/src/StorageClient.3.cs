@@ -37,9 +37,9 @@ await this.dud.Lq();
 await i("id", mp(((CharsetHolder)this).W(parentId) > 0 ? parentId : "d:0"));
 await this.dud.LE();
 // Only files send a version; for folders the value is empty.
-await this.f("version", hasFile ? this.dct.K() : "", 2);
+await this.f("version", hasFile ? this.dct.GetText() : "", 2);
 await this.dud.LE();
-await this.T(request.K(), 2, this.dud.r());
+await this.T(request.GetText(), 2, this.dud.r());
 string result = await mb(hasFile);
 return result;
 }
@@ -66,7 +66,7 @@ TextBuffer2 query = new TextBuffer2();
 p("", fileId, query);
 jR("fields", "expiring_embed_link");
 dcz = true;
-await this.T(query.K(), 1, "");
+await this.T(query.GetText(), 1, "");
 v("/json/expiring_embed_link/url");
 return W();
 }
@@ -77,8 +77,8 @@ this.U("ResourceId", resourceId, true, true, false);
 TextBuffer2 query = new TextBuffer2();
 p("/metadata", resourceId, query);
 // Uses the same scope and template defaults as RemoveMetadataAsync.
-query.M("/%s/%s", ((CharsetHolder)this).W(scope) > 0 ? scope : "global", ((CharsetHolder)this).W(template) > 0 ? template : "properties");
-await this.T(query.K(), 6, "");
+query.AppendFormat("/%s/%s", ((CharsetHolder)this).W(scope) > 0 ? scope : "global", ((CharsetHolder)this).W(template) > 0 ? template : "properties");
+await this.T(query.GetText(), 6, "");
 }
 
 private async Task DeleteFolderAsync(string folderId)
@@ -92,19 +92,19 @@ await f(folderId, options);
 p("", folderId, query);
 // Saves the current headers before the If-Match line is added, so the finally block can put them
 // back.
-parentQuery.S(base.GetOtherHeaders());
+parentQuery.Set(base.GetOtherHeaders());
 try
 {
 // With the trash option set, the delete targets the item's /trash path.
-if (options.bE()) {query.v("/trash");}
+if (options.bE()) {query.Append("/trash");}
 // If-Match is sent only when the options hold a non-empty value for it.
 if (((CharsetHolder)this).W(options.v()) > 0) {headers.I("If-Match: %s\r\n", options.v());}
 if (mN(folderId)) {jR("recursive", "true");}
-base.SetOtherHeaders(headers.K());
-await this.T(query.K(), 6, "");
+base.SetOtherHeaders(headers.GetText());
+await this.T(query.GetText(), 6, "");
 }
 finally {
-                base.SetOtherHeaders(parentQuery.K());GE();
+                base.SetOtherHeaders(parentQuery.GetText());GE();
 }
 }
 
@@ -119,32 +119,32 @@ long expectedSize = -1L;
 bool useThumbnail;
 if (dck == 0)
 {
-long contentLength = await ee(fileId, dct.K());
+long contentLength = await ee(fileId, dct.GetText());
 expectedSize = contentLength;
-path.S("/content");
-jM("version", dct.K());
+path.Set("/content");
+jM("version", dct.GetText());
 useThumbnail = true;
 }
 else
 {
 TextBuffer2 thumbnailQuery = new TextBuffer2();
 r(A, thumbnailQuery);
-path.I("/thumbnail.%s", thumbnailQuery.K());
+path.I("/thumbnail.%s", thumbnailQuery.GetText());
 W(dcs, thumbnailQuery);
-jR("min_height", thumbnailQuery.K());
-jR("min_width", thumbnailQuery.K());
-dcq.D();
+jR("min_height", thumbnailQuery.GetText());
+jR("min_width", thumbnailQuery.GetText());
+dcq.Clear();
 useThumbnail = false;
 }
 
 TextBuffer2 query = new TextBuffer2();
-p(path.K(), fileId, query);
-await Y(query.K(), useThumbnail, expectedSize);
+p(path.GetText(), fileId, query);
+await Y(query.GetText(), useThumbnail, expectedSize);
 if (dck == 1) {
    // A non-empty Retry-After header after a thumbnail request means the image is not ready yet, so
    // the call fails with 700 instead of returning.
-   dcq.S(cW("Retry-After"));
-   if (dcq.W() > 0) throw new ApiException(700, "The thumbnail is not ready yet; retry the request later.");
+   dcq.Set(cW("Retry-After"));
+   if (dcq.Length() > 0) throw new ApiException(700, "The thumbnail is not ready yet; retry the request later.");
 }
 
 }
@@ -152,7 +152,7 @@ if (dck == 1) {
 private async Task GetCurrentUserAsync()
 {
 dcy = true;
-jR("fields", dcj.K());
+jR("fields", dcj.GetText());
 await this.T("https://api.box.com/2.0/users/me", 1, "");
 dca.U();
 await mC(dca);

@@ -20,18 +20,18 @@ namespace CloudStorage {
       TextBuffer2 Request = new TextBuffer2();
       p("", FolderPath, Request);
       if (!jV(icp, "fields")) {
-        jR("fields", defaultResourceFields.K());
+        jR("fields", defaultResourceFields.GetText());
       }
       try {
         ddb = true;
-        await T(Request.K(), 1, "");
+        await T(Request.GetText(), 1, "");
       }
       catch (ApiException ApiError) {
         // On error 702 the same request is retried once with "/trash" appended; any other error is
         // rethrown unchanged.
         if (ApiError.U() == 702) {
-          Request.v("/trash");
-          await T(Request.K(), 1, "");
+          Request.Append("/trash");
+          await T(Request.GetText(), 1, "");
         }
         else {
           throw;
@@ -59,15 +59,15 @@ namespace CloudStorage {
           }
           // A page token is sent only when the last listing used this same mode, so a marker saved
           // by one mode is never reused by another.
-          HasMore = dda == Mode && V.W() > 0;
+          HasMore = dda == Mode && V.Length() > 0;
           if (HasMore) {
             // Mode 0 pages with a marker and mode 2 with an offset, both held in V; dda decides
             // whose token it is.
-            jR(Mode == 0 ? "marker" : "offset", V.K());
+            jR(Mode == 0 ? "marker" : "offset", V.GetText());
           }
           break;
         case 1:
-          Request.S("https://api.box.com/2.0/search"
+          Request.Set("https://api.box.com/2.0/search"
             );
           jR("query"
             , FolderId);
@@ -75,9 +75,9 @@ namespace CloudStorage {
             jI("limit", dcm
               );
           }
-          HasMore = dcr.W() > 0;
+          HasMore = dcr.Length() > 0;
           if (HasMore) {
-            jR("offset", dcr.K()
+            jR("offset", dcr.GetText()
               );
           }
           // Strips every "d:" from the ancestor folder filter value before the search is sent.
@@ -85,9 +85,9 @@ namespace CloudStorage {
           if (AncestorIndex > -1) {
             QueryParam Ancestor = (QueryParam)dcc[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
-            AncestorRequest.S(Ancestor.I());
+            AncestorRequest.Set(Ancestor.I());
             AncestorRequest.r("d:", "");
-            Ancestor.e(AncestorRequest.K());
+            Ancestor.e(AncestorRequest.GetText());
           }
           break;
         case 3:
@@ -97,19 +97,19 @@ namespace CloudStorage {
             jI("limit", dcl
               );
           }
-          HasMore = dcu.W() > 0;
+          HasMore = dcu.Length() > 0;
           if (HasMore) {
-            jR("offset", dcu.K()
+            jR("offset", dcu.GetText()
               );
           }
           break;
       }
       // Version listings are sent without the "fields" parameter.
       if (Mode != 3) {
-        jR("fields", defaultResourceFields.K());
+        jR("fields", defaultResourceFields.GetText());
       }
       dcy = true;
-      await T(Request.K(), 1, "");
+      await T(Request.GetText(), 1, "");
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.
       if (!(iby && dda == Mode) || !HasMore) {
@@ -192,7 +192,7 @@ namespace CloudStorage {
         StringList2 TagList = new StringList2();
         M(TagList);
         I(TagList, ",", ics);
-        Sink.K(ics.K());
+        Sink.K(ics.GetText());
       }
       bool HasSpaceAmount = await l("/json/space_amount");
       if (HasSpaceAmount) {
@@ -213,13 +213,13 @@ namespace CloudStorage {
         Request.I("/json/entries/[%d]", new object[] {
             Index}
           );
-        Q(Request.K(), "/type");
+        Q(Request.GetText(), "/type");
         // Entries of type "web_link" are skipped; all others are read, kept in dcd and reported
         // through an event.
         if (((CharsetHolder)this).C("web_link", ((ClientBase)this).I()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
-          await S(Request.K(), Entry);
+          await S(Request.GetText(), Entry);
           dcd.Add(Entry);
           FireResourceList(Entry.I(), Entry.bR(), Entry.q()
             , Entry.bl(), Entry.D(), Entry.Z(), Entry.bq(), Entry.bI(), Entry.v(), Entry.l(),

@@ -11,7 +11,7 @@ namespace CloudStorage {
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			this.Q(prefix, "/type");
-			buffer.S(base.I());
+			buffer.Set(base.I());
 			if (buffer.Z("file_version") || buffer.eQ("file"))
 			{
 				item.ps(0);
@@ -136,7 +136,7 @@ namespace CloudStorage {
 				StringList2 tags = new StringList2();
 				this.M(tags);
 				this.I(tags, ",", buffer);
-				item.pw(buffer.K());
+				item.pw(buffer.GetText());
 			}
 			if (await this.t(prefix, "/item_status"))
 			{
@@ -186,21 +186,21 @@ namespace CloudStorage {
 		private async Task ListUploadedFragmentsAsync(TextBuffer2 parts)
 		{
 			TextBuffer2 url = new TextBuffer2();
-			this.jy(this.sessionEndpointsStatus.K(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
-			url.S(this.sessionEndpointsStatus.K());
-			url.v("/parts");
+			this.jy(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
+			url.Set(this.sessionEndpointsStatus.GetText());
+			url.Append("/parts");
 			this.LX("");
-			parts.D();
+			parts.Clear();
 			TextBuffer2 page = new TextBuffer2();
 			do
 			{
 				this.isRefreshing = true;
 				// The first request carries no offset because page starts empty.
-				if (page.W() > 0)
+				if (page.Length() > 0)
 				{
-					this.jR("offset", page.K());
+					this.jR("offset", page.GetText());
 				}
-				await this.T(url.K(), 1, "");
+				await this.T(url.GetText(), 1, "");
 				this.due.e(true);
 				if (!await this.c("/json/entries", page))
 				{
@@ -209,16 +209,16 @@ namespace CloudStorage {
 				page.n(page.eM('[') + 1, page.el(']'));
 				page.x();
 				// A comma goes only between pages, so the result never starts with one.
-				if (parts.W() > 0)
+				if (parts.Length() > 0)
 				{
-					parts.r(',');
+					parts.Append(',');
 				}
-				parts.v(page.K());
+				parts.Append(page.GetText());
 				// page is reused. What it holds after this call is sent as the offset on the next
 				// pass, and an empty page ends the loop.
 				await this.BuildRequestAsync(page);
 			}
-			while (page.W() > 0);
+			while (page.Length() > 0);
 		}
 	}
 }

@@ -61,7 +61,7 @@ namespace CloudStorage
                     // A resume is only assumed when the chunked-upload flag is set and the start
                     // byte is past zero; a start byte of 0 always begins a new session.
                     IsResume = Owner.AutoCloseFlag && Owner.StartByte > 0L;
-                    if (IsResume && Owner.dcp.W() == 0) throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
+                    if (IsResume && Owner.dcp.Length() == 0) throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
                     Owner.ValidateLocalFileReadable();
                     SessionBody = new TextBuffer2();
                     IsSessionCreated = false;
@@ -78,7 +78,7 @@ namespace CloudStorage
                     if ((FileSize > 0L || Owner.UploadStream != null) && Owner.IsEncryptionConfigured())
                     {
                         Owner.GenerateTempPath(SessionBody);
-                        if (Suspend(Owner.ProcessFileAsync(SessionBody.K(), true, Owner.dco, Owner.UploadStream), 0, ref state, ref step))
+                        if (Suspend(Owner.ProcessFileAsync(SessionBody.GetText(), true, Owner.dco, Owner.UploadStream), 0, ref state, ref step))
                         {
                             return false;
                         }
@@ -92,7 +92,7 @@ namespace CloudStorage
                     IsSessionCreated = true;
                     // The size is re-read from the encrypted file because it can differ from the
                     // size of the plain source.
-                    FileSize = Owner.GetFileSize(SessionBody.K());
+                    FileSize = Owner.GetFileSize(SessionBody.GetText());
                 }
                 if (state < 1 || state > 26)
                 {
@@ -121,12 +121,12 @@ namespace CloudStorage
                     // leaves state at a positive resume step and skips it.
                     if (state < 0)
                     {
-                        if (IsSessionCreated) Owner.DeleteFileQuietly(SessionBody.K());
+                        if (IsSessionCreated) Owner.DeleteFileQuietly(SessionBody.GetText());
                         // These calls receive the header values saved at the start of the
                         // transfer, so headers changed during the chunked steps are put back on
                         // exit.
-                        Owner.LX(HeaderBuilder.K());
-                        Owner.SetOtherHeaders(ExtraHeaders.K());
+                        Owner.LX(HeaderBuilder.GetText());
+                        Owner.SetOtherHeaders(ExtraHeaders.GetText());
                         Owner.LogRequestResponse = false;
                         Owner.ResetRequestState();
                         // This passes back the value saved before a resumed stream upload set it
@@ -146,8 +146,8 @@ namespace CloudStorage
                     switch (step)
                     {
                         case StepStart:
-                            HeaderBuilder.S(Owner.eV());
-                            ExtraHeaders.S(Owner.GetOtherHeaders());
+                            HeaderBuilder.Set(Owner.eV());
+                            ExtraHeaders.Set(Owner.GetOtherHeaders());
                             Owner.ClearLogs();
                             Owner.LogRequestResponse = true;
                             BodyBuilder = new TextBuffer2();
@@ -206,7 +206,7 @@ namespace CloudStorage
                         case StepTimestamps:
                             // This timestamp is written for both new files and new versions; the
                             // created time below is only set for new files.
-                            if (Suspend(Owner.f("content_modified_at", Owner.clientModifiedTime.K(), 2), 5, ref state, ref step)) return false;
+                            if (Suspend(Owner.f("content_modified_at", Owner.clientModifiedTime.GetText(), 2), 5, ref state, ref step)) return false;
                             break;
                         case 5:
                             Resume(ref state);
@@ -215,7 +215,7 @@ namespace CloudStorage
                                 step = StepCloseBody;
                                 break;
                             }
-                            if (Suspend(Owner.f("content_created_at", Owner.y.K(), 2), 6, ref state, ref step)) return false;
+                            if (Suspend(Owner.f("content_created_at", Owner.y.GetText(), 2), 6, ref state, ref step)) return false;
                             break;
                         case 6:
                             Resume(ref state);
@@ -242,23 +242,23 @@ namespace CloudStorage
                             break;
                         case 11:
                             Resume(ref state);
-                            BodyBuilder.S(Owner.dud.r());
+                            BodyBuilder.Set(Owner.dud.r());
                             // An empty object is cleared so that no attributes part is sent when
                             // no field was written.
                             if (BodyBuilder.Z("{}"))
                             {
-                                BodyBuilder.D();
+                                BodyBuilder.Clear();
                             }
                             step = StepUploadUrl;
                             break;
                         case StepUploadUrl:
                             UrlBuilder = new TextBuffer2();
-                            UrlBuilder.S("https://upload.box.com/api/2.0/files");
+                            UrlBuilder.Set("https://upload.box.com/api/2.0/files");
                             // A new version targets the file's id in the path, but a resume sends
                             // no path segment because it reuses the stored session URL.
                             if (IsNewVersion && !IsResume)
                             {
-                                UrlBuilder.M("/%s", new object[] { Owner.mp(Request.I()) });
+                                UrlBuilder.AppendFormat("/%s", new object[] { Owner.mp(Request.I()) });
                             }
                             if (!IsChunked)
                             {
@@ -272,8 +272,8 @@ namespace CloudStorage
                             }
                             // The session-create response is expected to set the session URL read
                             // later at the commit step.
-                            UrlBuilder.v("/upload_sessions");
-                            if (Suspend(Owner.Z(UrlBuilder.K(), BodyBuilder.K()), 12, ref state, ref step)) return false;
+                            UrlBuilder.Append("/upload_sessions");
+                            if (Suspend(Owner.Z(UrlBuilder.GetText(), BodyBuilder.GetText()), 12, ref state, ref step)) return false;
                             break;
                         case 12:
                             Resume(ref state);
@@ -286,7 +286,7 @@ namespace CloudStorage
                             }
                             // Every part is sent before the whole-file digest is computed, and the
                             // commit needs that digest.
-                            if (Suspend(Owner.TransferFileAsync(FileSize, Owner.dco, SessionBody.K()), 13, ref state, ref step)) return false;
+                            if (Suspend(Owner.TransferFileAsync(FileSize, Owner.dco, SessionBody.GetText()), 13, ref state, ref step)) return false;
                             break;
                         case 13:
                             Resume(ref state);
@@ -296,17 +296,17 @@ namespace CloudStorage
                             // were sent so the digest covers the same bytes; -1 means no position
                             // was captured.
                             Owner.SeekUploadStream(ResumeOffset);
-                            Owner.b(null, SessionBody.K(), UseSha1, true, DigestBuilder);
+                            Owner.b(null, SessionBody.GetText(), UseSha1, true, DigestBuilder);
                             // The digest header must match the SHA digest of the full content or
                             // the commit is rejected.
-                            RequestHeaders.I("Digest: sha=%s\r\n", new object[] { DigestBuilder.K() });
+                            RequestHeaders.I("Digest: sha=%s\r\n", new object[] { DigestBuilder.GetText() });
                             // If-Match is added only for a new version with a non-empty value, so
                             // the commit succeeds only while the stored version still matches.
                             if (IsNewVersion && Owner.W(Request.v()) > 0)
                             {
-                                RequestHeaders.M("If-Match: %s\r\n", new object[] { Request.v() });
+                                RequestHeaders.AppendFormat("If-Match: %s\r\n", new object[] { Request.v() });
                             }
-                            Owner.SetOtherHeaders(RequestHeaders.K());
+                            Owner.SetOtherHeaders(RequestHeaders.GetText());
                             Owner.LX("application/json");
                             if (Suspend(Owner.mI(DigestBuilder), 14, ref state, ref step)) return false;
                             break;
@@ -319,7 +319,7 @@ namespace CloudStorage
                             Resume(ref state);
                             // The attributes object is written only when a modified time is set;
                             // otherwise the commit body holds only the parts list.
-                            if (Owner.clientModifiedTime.W() <= 0)
+                            if (Owner.clientModifiedTime.Length() <= 0)
                             {
                                 step = StepCommitParts;
                                 break;
@@ -332,7 +332,7 @@ namespace CloudStorage
                             break;
                         case 17:
                             Resume(ref state);
-                            if (Suspend(Owner.i("content_modified_at", Owner.clientModifiedTime.K()), 18, ref state, ref step)) return false;
+                            if (Suspend(Owner.i("content_modified_at", Owner.clientModifiedTime.GetText()), 18, ref state, ref step)) return false;
                             break;
                         case 18:
                             Resume(ref state);
@@ -353,7 +353,7 @@ namespace CloudStorage
                             Resume(ref state);
                             // The parts array is filled from the string held in DigestBuilder,
                             // which this step passes to the JSON writer.
-                            if (Suspend(Owner.dud.U(DigestBuilder.K()), 22, ref state, ref step)) return false;
+                            if (Suspend(Owner.dud.U(DigestBuilder.GetText()), 22, ref state, ref step)) return false;
                             break;
                         case 22:
                             Resume(ref state);
@@ -367,10 +367,10 @@ namespace CloudStorage
                             Resume(ref state);
                             // The commit URL is built from the stored session URL rather than the
                             // upload URL built above.
-                            UrlBuilder.S(Owner.dcp.K());
-                            UrlBuilder.v("/commit");
+                            UrlBuilder.Set(Owner.dcp.GetText());
+                            UrlBuilder.Append("/commit");
                             Owner.dcz = true;
-                            if (Suspend(Owner.SendCommandAsync(UrlBuilder.K(), 2, Owner.dud.r()), 25, ref state, ref step)) return false;
+                            if (Suspend(Owner.SendCommandAsync(UrlBuilder.GetText(), 2, Owner.dud.r()), 25, ref state, ref step)) return false;
                             break;
                         case 25:
                             Resume(ref state);
@@ -381,10 +381,10 @@ namespace CloudStorage
                             step = -1;
                             break;
                         case StepSimpleUpload:
-                            UrlBuilder.v("/content");
+                            UrlBuilder.Append("/content");
                             // An empty If-Match value is passed for new files so that no version
                             // check is applied.
-                            if (Suspend(Owner.T(UrlBuilder.K(), Request.bR(), IsNewVersion ? Request.v() : "", BodyBuilder, SessionBody.K()), 26, ref state, ref step)) return false;
+                            if (Suspend(Owner.T(UrlBuilder.GetText(), Request.bR(), IsNewVersion ? Request.v() : "", BodyBuilder, SessionBody.GetText()), 26, ref state, ref step)) return false;
                             break;
                         case 26:
                             Resume(ref state);
@@ -510,7 +510,7 @@ namespace CloudStorage
                     {
                         if (state != 0)
                         {
-                            TaskAwaiter sendAwaiter = Owner.SendCommandAsync(QueryBuilder.K(), 1, "").GetAwaiter();
+                            TaskAwaiter sendAwaiter = Owner.SendCommandAsync(QueryBuilder.GetText(), 1, "").GetAwaiter();
                             Awaiter = sendAwaiter;
                             if (!sendAwaiter.IsCompleted)
                             {

@@ -53,7 +53,7 @@ namespace CloudStorage {
 		private JsonBodyWriter jsonWriter { get { return dud; } }
 		private JsonBodyReader jsonParser { get { return due; } }
 
-		private void q(string value) { V.S(value); }
+		private void q(string value) { V.Set(value); }
 		private int StringLength(string value) { return W(value); }
 		private int TextLength(string value) { return W(value); }
 		private int CompareText(string a, string b) { return ((CharsetHolder)this).C(a, b); }
@@ -130,15 +130,15 @@ namespace CloudStorage {
 		private bool eo() { return UsePlatformHash; }
 		private void JK(bool value) { SetUsePlatformHash(value); }
 		/// <summary>The thumbnail's file extension: 0 jpg, 1 png.</summary>
-		private void r(int format, TextBuffer2 output) { output.S(format == 1 ? "png" : "jpg"); }
+		private void r(int format, TextBuffer2 output) { output.Set(format == 1 ? "png" : "jpg"); }
 		/// <summary>The thumbnail's edge in pixels for ThumbnailSize 0-6.</summary>
 		private void W(int size, TextBuffer2 output) {
 			int[] edges = { 32, 64, 94, 160, 320, 1024, 2048 };
-			output.S(edges[size < 0 || size >= edges.Length ? 0 : size].ToString(System.Globalization.CultureInfo.InvariantCulture));
+			output.Set(edges[size < 0 || size >= edges.Length ? 0 : size].ToString(System.Globalization.CultureInfo.InvariantCulture));
 		}
 		/// <summary>The sync_state text of a GetSyncState value.</summary>
 		private void FormatSyncState(int value, TextBuffer2 output) {
-			output.S(value == 3 ? "partially_synced" : value == 2 ? "not_synced" : value == 1 ? "synced" : "");
+			output.Set(value == 3 ? "partially_synced" : value == 2 ? "not_synced" : value == 1 ? "synced" : "");
 		}
 
 		private Task S(string prefix, FileRequestOptions item) { return ParseResourceAsync(prefix, item); }

@@ -30,13 +30,13 @@ namespace CloudStorage
         {
             // The value is kept locally and also passed to the base class. GetUserAgent reads only
             // the local copy.
-            userAgentBuilder.S(value);
+            userAgentBuilder.Set(value);
             base.SetUserAgent(value);
         }
 
         public override string GetUserAgent()
         {
-            return userAgentBuilder.K();
+            return userAgentBuilder.GetText();
         }
 
         public Int32 GetCreateLinkAccess()
@@ -124,12 +124,12 @@ namespace CloudStorage
 
         public string GetFileName()
         {
-            return fileName.K();
+            return fileName.GetText();
         }
 
         public void SetFileName(string value)
         {
-            fileName.S(value);
+            fileName.Set(value);
         }
 
         public ObjectList2 GetWebhooks()
@@ -139,22 +139,22 @@ namespace CloudStorage
 
         public String GetSessionEndpointsStatus()
         {
-            return sessionEndpointsStatus.K();
+            return sessionEndpointsStatus.GetText();
         }
 
         public void SetSessionEndpointsStatus(string value)
         {
-            sessionEndpointsStatus.S(value);
+            sessionEndpointsStatus.Set(value);
         }
 
         public String GetDescription()
         {
-            return description.K();
+            return description.GetText();
         }
 
         public void SetDescription(string value)
         {
-            description.S(value);
+            description.Set(value);
         }
 
         public Int32 GetThumbnailFormat()
@@ -189,12 +189,12 @@ namespace CloudStorage
 
         public string GetFieldList()
         {
-            return fieldList.K();
+            return fieldList.GetText();
         }
 
         public void SetFieldList(string value)
         {
-            fieldList.S(value);
+            fieldList.Set(value);
         }
 
         public OAuthConfig GetAuthToken()
@@ -208,11 +208,11 @@ namespace CloudStorage
             // "/content" gives ".../2.0/files/123/content".
             if (this.IsFileId(resourceId))
             {
-                target.S("https://api.box.com/2.0/files");
+                target.Set("https://api.box.com/2.0/files");
             }
             else if (this.IsFolderId(resourceId))
             {
-                target.S("https://api.box.com/2.0/folders");
+                target.Set("https://api.box.com/2.0/folders");
             }
             else
             {
@@ -221,9 +221,9 @@ namespace CloudStorage
                 throw new ApiException(604, "Invalid resource Id; missing resource type prefix (\"f:\" or \"d:\").");
             }
 
-            target.r('/');
-            target.v(this.StripResourcePrefix(resourceId));
-            target.v(suffix);
+            target.Append('/');
+            target.Append(this.StripResourcePrefix(resourceId));
+            target.Append(suffix);
         }
 
         private void ValidateParameter(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty)
@@ -238,7 +238,7 @@ namespace CloudStorage
 
             TextBuffer2 message = new TextBuffer2();
             message.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
-            throw new ApiException(604, message.K());
+            throw new ApiException(604, message.GetText());
         }
 
         private FileRequestOptions FindWebhook(string id)
@@ -297,13 +297,13 @@ namespace CloudStorage
             switch (role)
             {
                 case 1:
-                    target.S("company");
+                    target.Set("company");
                     break;
                 case 2:
-                    target.S("collaborators");
+                    target.Set("collaborators");
                     break;
                 default:
-                    target.S("open");
+                    target.Set("open");
                     break;
             }
         }
@@ -328,25 +328,25 @@ namespace CloudStorage
             switch (operation)
             {
                 case 1:
-                    target.S("add");
+                    target.Set("add");
                     break;
                 case 2:
-                    target.S("replace");
+                    target.Set("replace");
                     break;
                 case 3:
-                    target.S("copy");
+                    target.Set("copy");
                     break;
                 case 4:
-                    target.S("move");
+                    target.Set("move");
                     break;
                 case 5:
-                    target.S("remove");
+                    target.Set("remove");
                     break;
                 case 6:
-                    target.S("test");
+                    target.Set("test");
                     break;
                 default:
-                    target.D();
+                    target.Clear();
                     break;
             }
         }
@@ -368,13 +368,13 @@ namespace CloudStorage
             switch (state)
             {
                 case 1:
-                    target.S("synced");
+                    target.Set("synced");
                     break;
                 case 2:
-                    target.S("not_synced");
+                    target.Set("not_synced");
                     break;
                 default:
-                    target.D();
+                    target.Clear();
                     break;
             }
         }
@@ -383,9 +383,9 @@ namespace CloudStorage
         {
             // Any value other than 1 gives "jpg", which covers ThumbnailFormat 0.
             if (format == 1)
-                target.S("png");
+                target.Set("png");
             else
-                target.S("jpg");
+                target.Set("jpg");
         }
 
         private void AppendImageSize(int size, TextBuffer2 target)
@@ -395,25 +395,25 @@ namespace CloudStorage
             switch (size)
             {
                 case 1:
-                    target.S("64");
+                    target.Set("64");
                     break;
                 case 2:
-                    target.S("94");
+                    target.Set("94");
                     break;
                 case 3:
-                    target.S("128");
+                    target.Set("128");
                     break;
                 case 4:
-                    target.S("160");
+                    target.Set("160");
                     break;
                 case 5:
-                    target.S("256");
+                    target.Set("256");
                     break;
                 case 6:
-                    target.S("320");
+                    target.Set("320");
                     break;
                 default:
-                    target.S("32");
+                    target.Set("32");
                     break;
             }
         }
@@ -437,28 +437,28 @@ namespace CloudStorage
 
         private string EscapeJsonPointer(string value)
         {
-            ExtraBuffer.S(value);
+            ExtraBuffer.Set(value);
             // "~" must be escaped before "/", or the "~" in each "~1" would be escaped again to
             // "~01". For example, "a/b~c" becomes "a~1b~0c".
             ExtraBuffer.r("~", "~0");
             ExtraBuffer.r("/", "~1");
-            return ExtraBuffer.K();
+            return ExtraBuffer.GetText();
         }
 
         private string StripResourcePrefix(string id)
         {
-            ExtraBuffer.S(id);
+            ExtraBuffer.Set(id);
             if (ExtraBuffer.eb(1) == ':')
                 ExtraBuffer.C(2);
-            return ExtraBuffer.K();
+            return ExtraBuffer.GetText();
         }
 
         void ReadSessionInfo()
         {
             this.v("/json/session_endpoints/status");
-            sessionEndpointsStatus.S(base.I());
+            sessionEndpointsStatus.Set(base.I());
             this.v("/json/session_expires_at");
-            sessionExpiresAt.S(base.I());
+            sessionExpiresAt.Set(base.I());
             this.v("/json/part_size");
             FragmentBufferSize = g();
             this.v("/json/num_parts_processed");
@@ -471,9 +471,9 @@ namespace CloudStorage
         {
             // Builds the prefixed form that IsFileId and IsFolderId accept, for example "f:"
             // followed by the id.
-            ExtraBuffer.S(isFile ? "f:" : "d:");
-            ExtraBuffer.v(id);
-            return ExtraBuffer.K();
+            ExtraBuffer.Set(isFile ? "f:" : "d:");
+            ExtraBuffer.Append(id);
+            return ExtraBuffer.GetText();
         }
 
         void ReadEntriesMetadata()
@@ -487,7 +487,7 @@ namespace CloudStorage
             for (int index = 1; index <= count; index++)
             {
                 path.I("/json/entries/[%d]", new object[] { index });
-                ReadEntryMetadata(path.K());
+                ReadEntryMetadata(path.GetText());
             }
         }
 
@@ -498,17 +498,17 @@ namespace CloudStorage
             TextBuffer2 template = new TextBuffer2();
 
             this.Q(path, "/$parent");
-            parent.S(base.I());
+            parent.Set(base.I());
             // The file_ and folder_ parent prefixes are mapped to the f: and d: forms that
             // IsFileId and IsFolderId test, so parents can be used as resource ids.
             parent.r("file_", "f:");
             parent.r("folder_", "d:");
 
             this.Q(path, "/$scope");
-            scope.S(base.I());
+            scope.Set(base.I());
 
             this.Q(path, "/$template");
-            template.S(base.I());
+            template.Set(base.I());
 
             this.v(path);
             // Every item created from this entry shares the $parent, $scope and $template values
@@ -518,9 +518,9 @@ namespace CloudStorage
                 if (l("$", node.M(), 1) != 0)
                 {
                     ItemFilter item = new ItemFilter();
-                    item.e(parent.K());
-                    item.SetIncludePattern(scope.K());
-                    item.SetExcludePattern(template.K());
+                    item.e(parent.GetText());
+                    item.SetIncludePattern(scope.GetText());
+                    item.SetExcludePattern(template.GetText());
                     item.K(node.M());
                     ApplyMetadataType(node, item);
                     metadataItems.Add(item);
@@ -553,11 +553,11 @@ namespace CloudStorage
                     {
                         if (base.W(child.Z()) > 0)
                         {
-                            if (values.W() > 0) values.r(',');
-                            values.v(child.Z());
+                            if (values.Length() > 0) values.Append(',');
+                            values.Append(child.Z());
                         }
                     }
-                    item.J(values.K());
+                    item.J(values.GetText());
                     return;
                 default:
                     throw new ApiException(600, "Could not parse metadata item type.");

@@ -16,15 +16,12 @@ namespace CloudStorage {
 		public override string ToString() { return sb.ToString(); }
 
 		// ---- read ----
-		public string K() { return sb.ToString(); }
-		public string r() { return sb.ToString(); }
 		public string GetText() { return sb.ToString(); }
 		public string GetValue() { return sb.ToString(); }
 		public string Value() { return sb.ToString(); }
 		public string AsString() { return sb.ToString(); }
 		public string ToText() { return sb.ToString(); }
 		public string GetRaw() { return sb.ToString(); }
-		public int W() { return sb.Length; }
 		public int Length() { return sb.Length; }
 		public int GetLength() { return sb.Length; }
 		public char eb(int index) { return sb[index]; }
@@ -38,55 +35,46 @@ namespace CloudStorage {
 		public string Normalize(int mode) { x(); return sb.ToString(); }
 
 		// ---- set ----
-		public void S(string text) { sb.Clear(); sb.Append(text); }
-		public void Set(string text) { S(text); }
-		public void SetText(string text) { S(text); }
-		public void Assign(string text) { S(text); }
-		public void MakeString(string text) { S(text); }
+		public void Set(string text) { sb.Clear(); sb.Append(text); }
+		public void SetText(string text) { Set(text); }
+		public void Assign(string text) { Set(text); }
+		public void MakeString(string text) { Set(text); }
 		/// <summary>Sets the text to raw chars (bytes) read as UTF-8.</summary>
-		public void b(string raw) { S(StringUtil2.Utf8FromRaw(raw)); }
+		public void b(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
 		/// <summary>Sets the text to the first count chars of text.</summary>
-		public void a(string text, int count) { S(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
-		public void eG(TextBuffer2 other) { S(other == null ? "" : other.K()); }
-		public void AssignBytes(byte[] data) { S(data == null ? "" : Encoding.UTF8.GetString(data)); }
-		public void I(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
-		public void I(long value) { S(value.ToString()); }
+		public void a(string text, int count) { Set(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
+		public void eG(TextBuffer2 other) { Set(other == null ? "" : other.GetText()); }
+		public void AssignBytes(byte[] data) { Set(data == null ? "" : Encoding.UTF8.GetString(data)); }
+		public void I(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
+		public void I(long value) { Set(value.ToString()); }
 		/// <summary>Trims the text (the clients call it on a URL before they split its query).</summary>
 		public void I() { x(); }
-		public void Format(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
-		public void SetFormat(string format, params object[] args) { S(TextFormat.Printf(format, args)); }
+		public void Format(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
+		public void SetFormat(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		/// <summary>Fills the text with count copies of c (used to mask a secret of that length).</summary>
-		public void p(int count, char c) { S(new string(c, Math.Max(0, count))); }
+		public void p(int count, char c) { Set(new string(c, Math.Max(0, count))); }
 		public void Clear() { sb.Clear(); }
 		public void Reset() { sb.Clear(); }
-		public void D() { sb.Clear(); }
 
 		// ---- append ----
-		public void Append(string text) { sb.Append(text); }
 		public void Append(char c) { sb.Append(c); }
 		public void Append(long value) { sb.Append(value); }
 		public void Append(object value) { sb.Append(value); }
 		public void AppendText(string text) { sb.Append(text); }
 		public void Cat(string text) { sb.Append(text); }
 		public void Cat(char c) { sb.Append(c); }
-		public void v(string text) { sb.Append(text); }
+		public void Append(string text) { sb.Append(text); }
 		/// <summary>Appends the first count chars of text.</summary>
-		public void v(string text, int count) { text = text ?? ""; sb.Append(text, 0, Math.Max(0, Math.Min(count, text.Length))); }
-		public void n(string text) { sb.Append(text); }
+		public void Append(string text, int count) { text = text ?? ""; sb.Append(text, 0, Math.Max(0, Math.Min(count, text.Length))); }
 		public void AppendChar(char c) { sb.Append(c); }
-		public void eu(char c) { sb.Append(c); }
-		public void r(char c) { sb.Append(c); }
 		public void n(byte[] data) { if (data != null) e(data, data.Length); }
 		public void AppendInt(int value) { sb.Append(value); }
 		public void AppendNumber(long value) { sb.Append(value); }
-		public void J(long value) { sb.Append(value); }
-		public void M(int value) { sb.Append(value); }
 		public void AppendEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void CatEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void eO(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
-		public void M(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		public void Write(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		public void Write(object value) { sb.Append(value); }
 		/// <summary>Appends count bytes as chars one for one.</summary>
@@ -108,7 +96,6 @@ namespace CloudStorage {
 
 		// ---- search and compare ----
 		public bool Contains(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal) >= 0; }
-		public bool eJ(string text) { return Contains(text); }
 		public bool ContainsText(string text) { return sb.ToString().IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0; }
 		public int ed(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal); }
 		public int b(string text, int start) { return start > sb.Length ? -1 : sb.ToString().IndexOf(text, start, StringComparison.Ordinal); }
@@ -116,9 +103,7 @@ namespace CloudStorage {
 		public int eM(char c) { return sb.ToString().IndexOf(c); }
 		public int el(char c) { return sb.ToString().LastIndexOf(c); }
 		public bool eQ(string prefix) { return sb.ToString().StartsWith(prefix, StringComparison.Ordinal); }
-		public bool ee(string suffix) { return sb.ToString().EndsWith(suffix, StringComparison.Ordinal); }
-		public bool EndsWith(string suffix) { return ee(suffix); }
-		public bool ev(string text) { return sb.ToString() == text; }
+		public bool EndsWith(string suffix) { return sb.ToString().EndsWith(suffix, StringComparison.Ordinal); }
 		public bool IsEqual(string text) { return sb.ToString() == text; }
 		public bool Z(string text) { return string.Equals(sb.ToString(), text, StringComparison.OrdinalIgnoreCase); }
 		public bool EqualsText(string text) { return Z(text); }
@@ -133,19 +118,19 @@ namespace CloudStorage {
 			string s = sb.ToString();
 			start = Math.Max(0, Math.Min(start, s.Length));
 			end = Math.Max(start, Math.Min(end, s.Length));
-			S(s.Substring(start, end - start));
+			Set(s.Substring(start, end - start));
 		}
 		/// <summary>Cuts the text to length chars.</summary>
 		public void et(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
-		public void x() { S(sb.ToString().Trim()); }
+		public void x() { Set(sb.ToString().Trim()); }
 		public void Y() { x(); }
 		/// <summary>Lower case (callers compare lower-cased copies).</summary>
-		public void b() { S(sb.ToString().ToLowerInvariant()); }
+		public void b() { Set(sb.ToString().ToLowerInvariant()); }
 		/// <summary>Replaces every occurrence of text with replacement (URL placeholders, path separators).</summary>
 		public void r(string text, string replacement) {
 			if (!string.IsNullOrEmpty(text)) sb.Replace(text, replacement ?? "");
 		}
 		/// <summary>URL-decodes the text in place.</summary>
-		public void T() { S(TextFormat.UrlDecode(sb.ToString())); }
+		public void T() { Set(TextFormat.UrlDecode(sb.ToString())); }
 	}
 }

@@ -79,16 +79,16 @@ namespace CloudStorage {
       ClearLogs();
       mB(1048576);
       CachedHashName = "";
-      DownloadTempFile.D();
-      EncryptionIvBuffer.D();
-      EncryptionKeyBuffer.D();
-      EncryptionPasswordBuffer.D();
+      DownloadTempFile.Clear();
+      EncryptionIvBuffer.Clear();
+      EncryptionKeyBuffer.Clear();
+      EncryptionPasswordBuffer.Clear();
       LocalFileStore.Vk();
       RequestHeaders.Clear();
       AdditionalHeaders.Clear();
-      RangeHeader.D();
-      ExtraBuffer.D();
-      TempPathBuffer.D();
+      RangeHeader.Clear();
+      ExtraBuffer.Clear();
+      TempPathBuffer.Clear();
       await ((CharsetHolder)this).J("AlwaysFireStartTransfer=True");
       AllowTransferEventOnly = false;
       awn.D("utf-8");
@@ -107,27 +107,27 @@ namespace CloudStorage {
     }
 
     public string GetEncryptionIv() {
-      return EncryptionIvBuffer.K();
+      return EncryptionIvBuffer.GetText();
     }
 
     public void SetEncryptionIv(string value) {
-      EncryptionIvBuffer.S(value);
+      EncryptionIvBuffer.Set(value);
     }
 
     public string GetEncryptionKey() {
-      return EncryptionKeyBuffer.K();
+      return EncryptionKeyBuffer.GetText();
     }
 
     public void SetEncryptionKey(string value) {
-      EncryptionKeyBuffer.S(value);
+      EncryptionKeyBuffer.Set(value);
     }
 
     public string GetEncryptionPassword() {
-      return EncryptionPasswordBuffer.K();
+      return EncryptionPasswordBuffer.GetText();
     }
 
     public void SetEncryptionPassword(string value) {
-      EncryptionPasswordBuffer.S(value);
+      EncryptionPasswordBuffer.Set(value);
     }
 
     public int GetEncryptionKdf() {
@@ -237,8 +237,8 @@ namespace CloudStorage {
         AllowTransferEventOnly = args.T();
       }
       else if (args.H("DownloadTempFile")) {
-        if (args.a()) return DownloadTempFile.K();
-        DownloadTempFile.S(args.U());
+        if (args.a()) return DownloadTempFile.GetText();
+        DownloadTempFile.Set(args.U());
       }
       else if (args.H("EncryptionIV")) {
         if (args.a()) return GetEncryptionIv();
@@ -270,15 +270,15 @@ namespace CloudStorage {
       }
       else if (args.H("RawRequest") || args.H("FullRequest")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawRequestBuffer.K();
+        if (args.a()) return RawRequestBuffer.GetText();
       }
       else if (args.H("RawResponse") || args.H("FullResponse")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawResponseBuffer.K();
+        if (args.a()) return RawResponseBuffer.GetText();
       }
       else if (args.H("TempPath")) {
-        if (args.a()) return TempPathBuffer.K();
-        TempPathBuffer.S(args.U());
+        if (args.a()) return TempPathBuffer.GetText();
+        TempPathBuffer.Set(args.U());
       }
       else if (args.H("TransferredDataLimit")) {
         if (args.a()) return TransferredDataLimit.ToString() ?? "";
@@ -333,25 +333,25 @@ namespace CloudStorage {
     protected internal void WriteHttpMethod(int action, TextBuffer2 output) {
       switch (action) {
         case 1:
-          output.S("GET");
+          output.Set("GET");
           break;
         case 2:
-          output.S("POST");
+          output.Set("POST");
           break;
         case 3:
-          output.S("HEAD");
+          output.Set("HEAD");
           break;
         case 5:
-          output.S("PUT");
+          output.Set("PUT");
           break;
         case 6:
-          output.S("DELETE");
+          output.Set("DELETE");
           break;
         case 7:
-          output.S("PATCH");
+          output.Set("PATCH");
           break;
         case 8:
-          output.S("MOVE");
+          output.Set("MOVE");
           break;
         default:
           throw new ApiException(202, "Invalid HTTP action.");
@@ -451,17 +451,17 @@ namespace CloudStorage {
         }
       }
       if (hexOutput) {
-        output.S(StringUtil2.VY(StringUtil2.g(hash, false)));
+        output.Set(StringUtil2.VY(StringUtil2.g(hash, false)));
       }
       else {
-        output.D();
+        output.Clear();
         output.ep(hash);
         output.Y();
       }
     }
 
     protected internal bool IsEncryptionConfigured() {
-      return EncryptionPasswordBuffer.W() > 0 || EncryptionIvBuffer.W() > 0 || EncryptionKeyBuffer.W() > 0;
+      return EncryptionPasswordBuffer.Length() > 0 || EncryptionIvBuffer.Length() > 0 || EncryptionKeyBuffer.Length() > 0;
     }
 
     protected internal System.Security.Cryptography.SymmetricAlgorithm CreateSymmetricAlgorithm(int algorithm) {
@@ -584,8 +584,8 @@ namespace CloudStorage {
       TextBuffer2 iv = new TextBuffer2();
       DeriveKeyAndIv(key, iv);
       try {
-        Aj.M(cryptor, iv.r());
-        Aj.H(cryptor, key.r());
+        Aj.M(cryptor, iv.GetText());
+        Aj.H(cryptor, key.GetText());
       }
       catch (CryptographicException) {
         throw new ApiException(2801, "Error when generating Key and IV.");
@@ -701,7 +701,7 @@ namespace CloudStorage {
         System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
         Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
         Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
-        return cryptor.CreateDecryptor(TextFormat.RawBytes(key.r()), TextFormat.RawBytes(iv.r()));
+        return cryptor.CreateDecryptor(TextFormat.RawBytes(key.GetText()), TextFormat.RawBytes(iv.GetText()));
       }
       catch (System.Exception ex) {
         throw new ApiException(ex.Message);
@@ -709,9 +709,9 @@ namespace CloudStorage {
     }
 
     protected internal void DeriveKeyAndIv(TextBuffer2 key, TextBuffer2 iv) {
-      if (EncryptionKeyBuffer.W() > 0 && EncryptionIvBuffer.W() > 0) {
-        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionKeyBuffer.r()), key);
-        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionIvBuffer.r()), iv);
+      if (EncryptionKeyBuffer.Length() > 0 && EncryptionIvBuffer.Length() > 0) {
+        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionKeyBuffer.GetText()), key);
+        DeriveKeyFromBytes(TextFormat.RawBytes(EncryptionIvBuffer.GetText()), iv);
       }
       else {
         if (CharsetHolder.awi && EncryptionKdf == 0) {
@@ -725,12 +725,12 @@ namespace CloudStorage {
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
             KeyDerivation derivation = new KeyDerivation();
-            derivation.p(EncryptionPasswordBuffer.K());
+            derivation.p(EncryptionPasswordBuffer.GetText());
             derivation.J(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
-            byte[] salt = Aj.T("sha256", EncryptionPasswordBuffer.r());
-            byte[] derived = Aj.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.r(), salt, keyLength + ivLength);
+            byte[] salt = Aj.T("sha256", EncryptionPasswordBuffer.GetText());
+            byte[] derived = Aj.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
             Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
             Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
           }
@@ -778,9 +778,9 @@ namespace CloudStorage {
     }
 
     protected internal void GenerateTempPath(TextBuffer2 output) {
-      FileInfo tempFile = FileInfo.e(TempPathBuffer.K());
+      FileInfo tempFile = FileInfo.e(TempPathBuffer.GetText());
       string path = tempFile.g();
-      output.S(path);
+      output.Set(path);
     }
 
     protected internal long GetFileSize(string path) {
@@ -810,43 +810,43 @@ namespace CloudStorage {
     protected internal void ValidateOverwrite() {
       if (LocalFileStore.uz() > 0) {
         bool fileExists = new FileInfo(this.GetLocalFilePath()).Y();
-        if (!this.Overwrite && fileExists && StartByte == 0L && (DisableResume || RangeHeader.W() == 0 || RangeHeader.eQ("0-")))
+        if (!this.Overwrite && fileExists && StartByte == 0L && (DisableResume || RangeHeader.Length() == 0 || RangeHeader.eQ("0-")))
           throw new ApiException(608, "LocalFile exists and Overwrite is set to False.");
       }
     }
 
     protected internal void BuildRangeHeader(TextBuffer2 output) {
-      output.D();
-      if (StartByte <= 0L && RangeHeader.W() > 0) {
-        output.S("bytes=");
-        output.v(RangeHeader.K());
+      output.Clear();
+      if (StartByte <= 0L && RangeHeader.Length() > 0) {
+        output.Set("bytes=");
+        output.Append(RangeHeader.GetText());
       }
       else if (StartByte > 0L) {
         long firstByte = StartByte;
         long lastByte = -1L;
-        if (RangeHeader.W() > 0) {
+        if (RangeHeader.Length() > 0) {
           int dashIndex = RangeHeader.eM('-');
           if (dashIndex <= 0) throw new ApiException(202, "The Range property's value is not formatted correctly.");
           output.eG(RangeHeader);
           output.n(0, dashIndex);
           firstByte += output.a();
-          if (RangeHeader.W() > dashIndex + 1) {
-            output.S(RangeHeader.ek(dashIndex + 1));
+          if (RangeHeader.Length() > dashIndex + 1) {
+            output.Set(RangeHeader.ek(dashIndex + 1));
             lastByte = output.a();
             if (firstByte >= lastByte) throw new ApiException(202, "The StartByte property must be less than the size of the byte range specified by the Range property.");
           }
         }
-        output.S("bytes=");
-        output.J(firstByte);
-        output.r('-');
+        output.Set("bytes=");
+        output.Append(firstByte);
+        output.Append('-');
         if (lastByte > -1L) {
-          output.J(lastByte);
+          output.Append(lastByte);
         }
       }
     }
 
     protected internal void ResumeIfNeeded(bool encrypted) {
-      if (StartByte > 0L || !DisableResume && RangeHeader.W() > 0 && !RangeHeader.eQ("0-")) {
+      if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.eQ("0-")) {
         if (!encrypted || !IsEncryptionConfigured()) {
           if (LocalFileStore.uz() > 0) {
             r(true);
@@ -854,7 +854,7 @@ namespace CloudStorage {
         }
         else {
           if (DownloadStream != null) throw new ApiException(609, "Resuming a download of an encrypted file to a stream is not supported.");
-          if (DownloadTempFile.W() > 0) {
+          if (DownloadTempFile.Length() > 0) {
             r(true);
           }
         }
@@ -877,12 +877,12 @@ namespace CloudStorage {
       if (decrypt && IsEncryptionConfigured()) {
         if (DownloadStream != null) base.W((IAuthMethod)new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
         else {
-          if (DownloadTempFile.W() == 0) {
-            if (StartByte > 0L || !DisableResume && RangeHeader.W() > 0 && !RangeHeader.eQ("0-"))
+          if (DownloadTempFile.Length() == 0) {
+            if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.eQ("0-"))
               throw new ApiException(610, "DownloadTempFile must be specified when resuming download of an encrypted file.");
             GenerateTempPath(DownloadTempFile);
           }
-          base.a(DownloadTempFile.K());
+          base.a(DownloadTempFile.GetText());
         }
       }
       else {
@@ -901,16 +901,16 @@ namespace CloudStorage {
     }
 
     protected internal async System.Threading.Tasks.Task StartUploadAsync(ByteBuffer2 data, bool decrypt) {
-      if ((!decrypt || DownloadTempFile.W() == 0) && DownloadStream == null) {
+      if ((!decrypt || DownloadTempFile.Length() == 0) && DownloadStream == null) {
         if (LocalFileStore.uz() == 0)
           ReadBodyBytes(data);
         else
           CreateLocalFile();
       }
-      if (decrypt && DownloadTempFile.W() > 0) {
-        await ProcessFileAsync(DownloadTempFile.K(), false, data, null);
-        DeleteFileQuietly(DownloadTempFile.K());
-        DownloadTempFile.D();
+      if (decrypt && DownloadTempFile.Length() > 0) {
+        await ProcessFileAsync(DownloadTempFile.GetText(), false, data, null);
+        DeleteFileQuietly(DownloadTempFile.GetText());
+        DownloadTempFile.Clear();
       }
     }
 
@@ -1209,8 +1209,8 @@ namespace CloudStorage {
 
     protected internal void ReadBodyText(TextBuffer2 output) {
       byte[] body = tb();
-      if (ByteBuffer3.C(body, Utf8Bom)) output.S(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
-      else output.S(awn.Y(body));
+      if (ByteBuffer3.C(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      else output.Set(awn.Y(body));
     }
 
     protected internal virtual void OnRetryRequired() {
@@ -1243,7 +1243,7 @@ namespace CloudStorage {
       TextBuffer2 body = new TextBuffer2();
       if (error != null) {
         ReadBodyText(body);
-        if (body.W() > 0 && error.U() != 301 && error.U() != 201) {
+        if (body.Length() > 0 && error.U() != 301 && error.U() != 201) {
           await ReportErrorAsync(body);
         }
         else {
@@ -1262,12 +1262,12 @@ namespace CloudStorage {
 
     private void WriteRawRequest(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.v((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.M()));
+      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.M()));
     }
 
     private void WriteRawResponse(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.v(te() + "\r\n" + tL() + "\r\n" + StringUtil2.VY(tb()));
+      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.VY(tb()));
     }
 
     protected internal string GetHeaderValue(string name) {
@@ -1282,22 +1282,22 @@ namespace CloudStorage {
     protected internal void LogTransfer() {
       if (!base.eG()) return;
       try {
-        if (LogRequestResponse) RawRequestBuffer.v("*********BEGIN REQUEST*********\r\n");
+        if (LogRequestResponse) RawRequestBuffer.Append("*********BEGIN REQUEST*********\r\n");
         WriteRawRequest(RawRequestBuffer);
         if (LogRequestResponse) {
-          RawRequestBuffer.v("\r\n*********END REQUEST*********\r\n");
-          RawResponseBuffer.v("*********BEGIN RESPONSE*********\r\n");
+          RawRequestBuffer.Append("\r\n*********END REQUEST*********\r\n");
+          RawResponseBuffer.Append("*********BEGIN RESPONSE*********\r\n");
         }
         WriteRawResponse(RawResponseBuffer);
-        if (LogRequestResponse) RawResponseBuffer.v("\r\n*********END RESPONSE*********\r\n");
+        if (LogRequestResponse) RawResponseBuffer.Append("\r\n*********END RESPONSE*********\r\n");
       }
       catch (System.Exception) {
       }
     }
 
     protected internal void ClearLogs() {
-      RawRequestBuffer.D();
-      RawResponseBuffer.D();
+      RawRequestBuffer.Clear();
+      RawResponseBuffer.Clear();
     }
 
     protected internal void AddRequestHeader(string name, string value) {
@@ -1390,17 +1390,17 @@ namespace CloudStorage {
     }
 
     protected internal void WriteBoundary(TextBuffer2 output) {
-      output.S(StringUtil2.r());
+      output.Set(StringUtil2.r());
     }
 
     protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {
-      output.D();
+      output.Clear();
       if (values.U() == 0) return;
       for (int i = 0; i < values.U(); i++) {
         if (i > 0) {
-          output.v(delimiter);
+          output.Append(delimiter);
         }
-        output.v(values.U(i));
+        output.Append(values.U(i));
       }
     }
 
@@ -1415,14 +1415,14 @@ namespace CloudStorage {
       values.Y();
       TextBuffer2 part = new TextBuffer2();
       while (parser.o()) {
-        part.S(parser.e());
+        part.Set(parser.e());
         if (trimParts) {
           part.I();
-          if (!keepEmpty && part.W() == 0) {
+          if (!keepEmpty && part.Length() == 0) {
             continue;
           }
         }
-        if (allowDuplicates || values.v(part.K()) < 0) values.b(part.K());
+        if (allowDuplicates || values.v(part.GetText()) < 0) values.b(part.GetText());
       }
     }
 
@@ -1434,20 +1434,20 @@ namespace CloudStorage {
     }
 
     public static void SplitPath(string path, TextBuffer2 parentPath, TextBuffer2 lastName, bool folder) {
-      parentPath.S(path);
+      parentPath.Set(path);
       if (folder && parentPath.eQ("/")) {
         parentPath.C(1);
       }
       int index = folder ? parentPath.ed("/") : parentPath.ea("/");
       if (index > -1) {
-        if (index < parentPath.W() - 1) {
-          lastName.S(parentPath.ek(index + 1));
+        if (index < parentPath.Length() - 1) {
+          lastName.Set(parentPath.ek(index + 1));
         }
         parentPath.n(0, index);
       }
       else if (!folder) {
-        lastName.S(parentPath.K());
-        parentPath.S("");
+        lastName.Set(parentPath.GetText());
+        parentPath.Set("");
       }
     }
 

@@ -15,10 +15,10 @@ namespace CloudStorage
 		private int status;
 		public UploadEntry(string path, string title, string token, string hint, int status)
 		{
-			this.path.S(path);
-			this.title.S(title);
-			this.token.S(token);
-			this.hint.S(hint);
+			this.path.Set(path);
+			this.title.Set(title);
+			this.token.Set(token);
+			this.hint.Set(hint);
 			this.status = status;
 		}
 
@@ -29,31 +29,31 @@ namespace CloudStorage
 
 		public void Reset()
 		{
-			path.D();
-			title.D();
-			token.D();
-			hint.D();
+			path.Clear();
+			title.Clear();
+			token.Clear();
+			hint.Clear();
 			status = 0;
 		}
 
 		public string GetPath()
 		{
-			return path.K();
+			return path.GetText();
 		}
 
 		public string GetTitle()
 		{
-			return title.K();
+			return title.GetText();
 		}
 
 		public string GetToken()
 		{
-			return token.K();
+			return token.GetText();
 		}
 
 		public string GetHint()
 		{
-			return hint.K();
+			return hint.GetText();
 		}
 
 		public int GetStatus()
@@ -63,22 +63,22 @@ namespace CloudStorage
 
 		public void SetPath(string value)
 		{
-			path.S(value);
+			path.Set(value);
 		}
 
 		public void SetTitle(string value)
 		{
-			title.S(value);
+			title.Set(value);
 		}
 
 		public void SetToken(string value)
 		{
-			token.S(value);
+			token.Set(value);
 		}
 
 		public void SetHint(string value)
 		{
-			hint.S(value);
+			hint.Set(value);
 		}
 
 		public void SetStatus(int value)
@@ -92,7 +92,7 @@ namespace CloudStorage
 		/// </summary>
 		public object Clone()
 		{
-			return new UploadEntry(path.K(), title.K(), token.K(), hint.K(), status);
+			return new UploadEntry(path.GetText(), title.GetText(), token.GetText(), hint.GetText(), status);
 		}
 	}
 }

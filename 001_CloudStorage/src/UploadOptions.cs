@@ -22,9 +22,9 @@ namespace CloudStorage
 		{
 			open = false;
 			status = 0;
-			name.D();
-			mime.D();
-			extension.D();
+			name.Clear();
+			mime.Clear();
+			extension.Clear();
 		}
 
 		public bool IsOpen()
@@ -39,32 +39,32 @@ namespace CloudStorage
 
 		public string GetName()
 		{
-			return name.K();
+			return name.GetText();
 		}
 
 		public void SetName(string value)
 		{
-			name.S(value);
+			name.Set(value);
 		}
 
 		public string GetMime()
 		{
-			return mime.K();
+			return mime.GetText();
 		}
 
 		public void SetMime(string value)
 		{
-			mime.S(value);
+			mime.Set(value);
 		}
 
 		public string GetExtension()
 		{
-			return extension.K();
+			return extension.GetText();
 		}
 
 		public void SetExtension(string value)
 		{
-			extension.S(value);
+			extension.Set(value);
 		}
 
 		public int GetStatus()

@@ -36,16 +36,16 @@ namespace CloudStorage
 			finished = false;
 			size = 0L;
 			attempts = 0;
-			title.D();
-			kind.D();
-			description.D();
-			folder.D();
-			prefix.D();
-			suffix.D();
-			format.D();
-			body.D();
-			footer.D();
-			link.D();
+			title.Clear();
+			kind.Clear();
+			description.Clear();
+			folder.Clear();
+			prefix.Clear();
+			suffix.Clear();
+			format.Clear();
+			body.Clear();
+			footer.Clear();
+			link.Clear();
 		}
 
 		public int GetIndex()
@@ -60,12 +60,12 @@ namespace CloudStorage
 
 		public string GetTitle()
 		{
-			return title.K();
+			return title.GetText();
 		}
 
 		public void SetTitle(string value)
 		{
-			title.S(value);
+			title.Set(value);
 		}
 
 		public bool IsFinished()
@@ -80,92 +80,92 @@ namespace CloudStorage
 
 		public string GetKind()
 		{
-			return kind.K();
+			return kind.GetText();
 		}
 
 		public void SetKind(string value)
 		{
-			kind.S(value);
+			kind.Set(value);
 		}
 
 		public string GetDescription()
 		{
-			return description.K();
+			return description.GetText();
 		}
 
 		public void SetDescription(string value)
 		{
-			description.S(value);
+			description.Set(value);
 		}
 
 		public string GetFolder()
 		{
-			return folder.K();
+			return folder.GetText();
 		}
 
 		public void SetFolder(string value)
 		{
-			folder.S(value);
+			folder.Set(value);
 		}
 
 		public string GetPrefix()
 		{
-			return prefix.K();
+			return prefix.GetText();
 		}
 
 		public void SetPrefix(string value)
 		{
-			prefix.S(value);
+			prefix.Set(value);
 		}
 
 		public string GetSuffix()
 		{
-			return suffix.K();
+			return suffix.GetText();
 		}
 
 		public void SetSuffix(string value)
 		{
-			suffix.S(value);
+			suffix.Set(value);
 		}
 
 		public string GetFormat()
 		{
-			return format.K();
+			return format.GetText();
 		}
 
 		public void SetFormat(string value)
 		{
-			format.S(value);
+			format.Set(value);
 		}
 
 		public string GetBody()
 		{
-			return body.K();
+			return body.GetText();
 		}
 
 		public void SetBody(string value)
 		{
-			body.S(value);
+			body.Set(value);
 		}
 
 		public string GetFooter()
 		{
-			return footer.K();
+			return footer.GetText();
 		}
 
 		public void SetFooter(string value)
 		{
-			footer.S(value);
+			footer.Set(value);
 		}
 
 		public string GetLink()
 		{
-			return link.K();
+			return link.GetText();
 		}
 
 		public void SetLink(string value)
 		{
-			link.S(value);
+			link.Set(value);
 		}
 
 		public long GetSize()

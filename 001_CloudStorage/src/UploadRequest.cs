@@ -51,22 +51,22 @@ namespace CloudStorage
 			done = false;
 			retryCount = 0;
 			canceled = false;
-			url.D();
-			method.D();
-			header.D();
-			body.D();
-			token.D();
-			key.D();
-			secret.D();
-			region.D();
-			bucket.D();
-			prefix.D();
-			suffix.D();
-			label.D();
-			note.D();
-			tag.D();
-			extra.D();
-			error.D();
+			url.Clear();
+			method.Clear();
+			header.Clear();
+			body.Clear();
+			token.Clear();
+			key.Clear();
+			secret.Clear();
+			region.Clear();
+			bucket.Clear();
+			prefix.Clear();
+			suffix.Clear();
+			label.Clear();
+			note.Clear();
+			tag.Clear();
+			extra.Clear();
+			error.Clear();
 		}
 
 		public bool IsReady()
@@ -81,142 +81,142 @@ namespace CloudStorage
 
 		public string GetUrl()
 		{
-			return url.K();
+			return url.GetText();
 		}
 
 		public void SetUrl(string value)
 		{
-			url.S(value);
+			url.Set(value);
 		}
 
 		public string GetMethod()
 		{
-			return method.K();
+			return method.GetText();
 		}
 
 		public void SetMethod(string value)
 		{
-			method.S(value);
+			method.Set(value);
 		}
 
 		public string GetHeader()
 		{
-			return header.K();
+			return header.GetText();
 		}
 
 		public void SetHeader(string value)
 		{
-			header.S(value);
+			header.Set(value);
 		}
 
 		public string GetBody()
 		{
-			return body.K();
+			return body.GetText();
 		}
 
 		public void SetBody(string value)
 		{
-			body.S(value);
+			body.Set(value);
 		}
 
 		public string GetToken()
 		{
-			return token.K();
+			return token.GetText();
 		}
 
 		public void SetToken(string value)
 		{
-			token.S(value);
+			token.Set(value);
 		}
 
 		public string GetKey()
 		{
-			return key.K();
+			return key.GetText();
 		}
 
 		public void SetKey(string value)
 		{
-			key.S(value);
+			key.Set(value);
 		}
 
 		public string GetSecret()
 		{
-			return secret.K();
+			return secret.GetText();
 		}
 
 		public void SetSecret(string value)
 		{
-			secret.S(value);
+			secret.Set(value);
 		}
 
 		public string GetRegion()
 		{
-			return region.K();
+			return region.GetText();
 		}
 
 		public void SetRegion(string value)
 		{
-			region.S(value);
+			region.Set(value);
 		}
 
 		public string GetBucket()
 		{
-			return bucket.K();
+			return bucket.GetText();
 		}
 
 		public void SetBucket(string value)
 		{
-			bucket.S(value);
+			bucket.Set(value);
 		}
 
 		public string GetPrefix()
 		{
-			return prefix.K();
+			return prefix.GetText();
 		}
 
 		public void SetPrefix(string value)
 		{
-			prefix.S(value);
+			prefix.Set(value);
 		}
 
 		public string GetSuffix()
 		{
-			return suffix.K();
+			return suffix.GetText();
 		}
 
 		public void SetSuffix(string value)
 		{
-			suffix.S(value);
+			suffix.Set(value);
 		}
 
 		public string GetLabel()
 		{
-			return label.K();
+			return label.GetText();
 		}
 
 		public void SetLabel(string value)
 		{
-			label.S(value);
+			label.Set(value);
 		}
 
 		public string GetNote()
 		{
-			return note.K();
+			return note.GetText();
 		}
 
 		public void SetNote(string value)
 		{
-			note.S(value);
+			note.Set(value);
 		}
 
 		public string GetTag()
 		{
-			return tag.K();
+			return tag.GetText();
 		}
 
 		public void SetTag(string value)
 		{
-			tag.S(value);
+			tag.Set(value);
 		}
 
 		public long GetPosition()
@@ -241,12 +241,12 @@ namespace CloudStorage
 
 		public string GetExtra()
 		{
-			return extra.K();
+			return extra.GetText();
 		}
 
 		public void SetExtra(string value)
 		{
-			extra.S(value);
+			extra.Set(value);
 		}
 
 		public bool IsDone()
@@ -281,12 +281,12 @@ namespace CloudStorage
 
 		public string GetError()
 		{
-			return error.K();
+			return error.GetText();
 		}
 
 		public void SetError(string value)
 		{
-			error.S(value);
+			error.Set(value);
 		}
 
 		/// <summary>

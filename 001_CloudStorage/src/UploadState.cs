@@ -41,138 +41,138 @@ namespace CloudStorage
 			chunkSize = 0L;
 			retryCount = 0;
 			timestamp = 0L;
-			path.D();
-			name.D();
-			url.D();
-			revision.D();
-			checksum.D();
-			etag.D();
-			folder.D();
-			mode.D();
-			owner.D();
-			tag.D();
-			label.D();
-			sessionId.D();
+			path.Clear();
+			name.Clear();
+			url.Clear();
+			revision.Clear();
+			checksum.Clear();
+			etag.Clear();
+			folder.Clear();
+			mode.Clear();
+			owner.Clear();
+			tag.Clear();
+			label.Clear();
+			sessionId.Clear();
 		}
 
 		public string GetPath()
 		{
-			return path.K();
+			return path.GetText();
 		}
 
 		public void SetPath(string value)
 		{
-			path.S(value);
+			path.Set(value);
 		}
 
 		public string GetName()
 		{
-			return name.K();
+			return name.GetText();
 		}
 
 		public void SetName(string value)
 		{
-			name.S(value);
+			name.Set(value);
 		}
 
 		public string GetUrl()
 		{
-			return url.K();
+			return url.GetText();
 		}
 
 		public void SetUrl(string value)
 		{
-			url.S(value);
+			url.Set(value);
 		}
 
 		public string GetRevision()
 		{
-			return revision.K();
+			return revision.GetText();
 		}
 
 		public void SetRevision(string value)
 		{
-			revision.S(value);
+			revision.Set(value);
 		}
 
 		public string GetChecksum()
 		{
-			return checksum.K();
+			return checksum.GetText();
 		}
 
 		public void SetChecksum(string value)
 		{
-			checksum.S(value);
+			checksum.Set(value);
 		}
 
 		public string GetEtag()
 		{
-			return etag.K();
+			return etag.GetText();
 		}
 
 		public void SetEtag(string value)
 		{
-			etag.S(value);
+			etag.Set(value);
 		}
 
 		public string GetFolder()
 		{
-			return folder.K();
+			return folder.GetText();
 		}
 
 		public void SetFolder(string value)
 		{
-			folder.S(value);
+			folder.Set(value);
 		}
 
 		public string GetMode()
 		{
-			return mode.K();
+			return mode.GetText();
 		}
 
 		public void SetMode(string value)
 		{
-			mode.S(value);
+			mode.Set(value);
 		}
 
 		public string GetOwner()
 		{
-			return owner.K();
+			return owner.GetText();
 		}
 
 		public void SetOwner(string value)
 		{
-			owner.S(value);
+			owner.Set(value);
 		}
 
 		public string GetTag()
 		{
-			return tag.K();
+			return tag.GetText();
 		}
 
 		public void SetTag(string value)
 		{
-			tag.S(value);
+			tag.Set(value);
 		}
 
 		public string GetLabel()
 		{
-			return label.K();
+			return label.GetText();
 		}
 
 		public void SetLabel(string value)
 		{
-			label.S(value);
+			label.Set(value);
 		}
 
 		public string GetSessionId()
 		{
-			return sessionId.K();
+			return sessionId.GetText();
 		}
 
 		public void SetSessionId(string value)
 		{
-			sessionId.S(value);
+			sessionId.Set(value);
 		}
 
 		public long GetPosition()

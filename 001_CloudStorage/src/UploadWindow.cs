@@ -29,9 +29,9 @@ namespace CloudStorage
 			level = 0;
 			width = 0;
 			height = 0;
-			caption.D();
-			footer.D();
-			notes.D();
+			caption.Clear();
+			footer.Clear();
+			notes.Clear();
 		}
 
 		public bool GetEnabled()
@@ -46,32 +46,32 @@ namespace CloudStorage
 
 		public string GetCaption()
 		{
-			return caption.K();
+			return caption.GetText();
 		}
 
 		public void SetCaption(string value)
 		{
-			caption.S(value);
+			caption.Set(value);
 		}
 
 		public string GetFooter()
 		{
-			return footer.K();
+			return footer.GetText();
 		}
 
 		public void SetFooter(string value)
 		{
-			footer.S(value);
+			footer.Set(value);
 		}
 
 		public string GetNotes()
 		{
-			return notes.K();
+			return notes.GetText();
 		}
 
 		public void SetNotes(string value)
 		{
-			notes.S(value);
+			notes.Set(value);
 		}
 
 		public int GetLevel()

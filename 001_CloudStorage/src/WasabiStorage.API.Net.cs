@@ -103,12 +103,12 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.K(), path, url); // build api url
+    e(htl.GetText(), path, url); // build api url
     // The append header is added alongside the object path so the request adds data to the
     // existing object.
     AddHeader("append", "");
 
-    await C(url.K(), 5, A); // request
+    await C(url.GetText(), 5, A); // request
   }
 
   public async Task GetComplianceAsync(string path) {
@@ -116,10 +116,10 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.K(), path, url); // build api url
+    e(htl.GetText(), path, url); // build api url
     AddHeader("compliance", "");
 
-    await SendCommandAsync(url.K(), 1, ""); // request
+    await SendCommandAsync(url.GetText(), 1, ""); // request
 
     // parse xml and set state variable
     if (await b("/BucketComplianceConfiguration")) {
@@ -170,7 +170,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
     // and never send the Overwrite header.
     AddRequestHeader("Destination", newName);
 
-    await SendCommandAsync(url.K(), 8, ""); // request
+    await SendCommandAsync(url.GetText(), 8, ""); // request
   }
 
   public async Task RenameFolderAsync(string path, string destination) {
@@ -188,7 +188,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TT xml = new TT();
 
-    e(htl.K(), path, url); // build api url
+    e(htl.GetText(), path, url); // build api url
     AddHeader("compliance", "");
 
     // generate xml from state
@@ -226,7 +226,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
       xml.D("ObjectComplianceConfiguration");
     }
 
-    await SendCommandAsync(url.K(), 5, xml.K()); // request
+    await SendCommandAsync(url.GetText(), 5, xml.K()); // request
   }
 
   private async Task RenameAsync(string path, string destination, bool prefix) {
@@ -234,7 +234,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TextBuffer2 url = new TextBuffer2();
 
-    e(htl.K(), path, url); // build api url
+    e(htl.GetText(), path, url); // build api url
     AddRequestHeader("Destination", destination);
 
     // The overwrite flag is read at call time, so a rename uses whatever OverwriteOnRename last
@@ -247,7 +247,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
     if (prefix)
       AddRequestHeader("X-Wasabi-Prefix", "true");
 
-    await SendCommandAsync(url.K(), 8, ""); // request
+    await SendCommandAsync(url.GetText(), 8, ""); // request
   }
 
   // events

@@ -40,7 +40,7 @@ namespace CloudStorage {
 		/// <summary>The settings of the S3 client: Bucket, AccessKey, SecretKey, Region and URL (the endpoint);
 		/// the rest go to the transfer settings.</summary>
 		protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
-			if (request.H("Bucket")) { if (request.a()) return htl.K(); htl.S(request.U()); return ""; }
+			if (request.H("Bucket")) { if (request.a()) return htl.GetText(); htl.Set(request.U()); return ""; }
 			if (request.H("AccessKey")) { if (request.a()) return accessKey; accessKey = request.U() ?? ""; return ""; }
 			if (request.H("SecretKey")) { if (request.a()) return ""; secretKey = request.U() ?? ""; return ""; }
 			if (request.H("Region")) { if (request.a()) return region; region = request.U() ?? ""; return ""; }
@@ -61,19 +61,19 @@ namespace CloudStorage {
 
 		/// <summary>A bucket must be set before an object call.</summary>
 		protected internal void qa() {
-			if (htl.W() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
+			if (htl.Length() == 0) throw new ApiException(124, "Bucket must be specified before calling this method.");
 		}
 
-		public void SetContainer(string value) { htl.S(value); }
+		public void SetContainer(string value) { htl.Set(value); }
 
 		/// <summary>Gets an object of the bucket into the output stream or local file, else the object data (A).</summary>
 		public async Task DownloadFileAsync(string path) {
 			qa();
 			TextBuffer2 url = new TextBuffer2();
-			e(htl.K(), path, url);
+			e(htl.GetText(), path, url);
 			BeginTransfer(true);
 			try {
-				await SendRequestAsync2(url.K(), 1, "", false);
+				await SendRequestAsync2(url.GetText(), 1, "", false);
 			} finally {
 				FinishTransfer();
 			}
@@ -87,7 +87,7 @@ namespace CloudStorage {
 				address.Append('/');
 				address.Append(string.Join("/", Array.ConvertAll(path.TrimStart('/').Split('/'), Uri.EscapeDataString)));
 			}
-			result.S(address.ToString());
+			result.Set(address.ToString());
 		}
 
 		/// <summary>The object data of the next upload; when it is empty the local file (SetLocalFile) is sent.</summary>
@@ -124,7 +124,7 @@ namespace CloudStorage {
 			using (SHA256 sha = SHA256.Create()) payloadHash = RequestSigner.Hex(sha.ComputeHash(data, 0, length));
 			TextBuffer authorization = new TextBuffer();
 			signer.SetCredentials(accessKey, secretKey, "s3");
-			signer.Sign(false, methodName.K(), region, address.ToString(), query, headers, payloadHash, authorization);
+			signer.Sign(false, methodName.GetText(), region, address.ToString(), query, headers, payloadHash, authorization);
 			// The request's headers (Destination, Overwrite ... and the signature's) go out as the other headers.
 			StringBuilder lines = new StringBuilder();
 			for (int index = 0; index < headers.Count; index++) {

@@ -36,24 +36,24 @@ namespace CloudStorage
 			readLength = -1L;
 			recursiveDelete = true;
 			this.ig(3);
-			createPermission.D();
+			createPermission.Clear();
 			this.contentSummary.C();
-			userName.D();
-			password.D();
-			basePath.D();
-			servicePrincipal.D();
+			userName.Clear();
+			password.Clear();
+			basePath.Clear();
+			servicePrincipal.Clear();
 			contentBuffer.l();
 			requestParams.Clear();
 			fileStatuses.Clear();
 		}
 
 		public String GetUserName() {
-			return userName.K();
+			return userName.GetText();
 		}
 
 		public void SetUserName(String value) {
 			if (!userName.Z(value)) {
-				userName.S(value);
+				userName.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -80,13 +80,13 @@ namespace CloudStorage
 		}
 
 		public String GetPassword() {
-			return password.K();
+			return password.GetText();
 		}
 
 		public void SetPassword(String value)
 		{
 			if (!password.Z(value)) {
-				password.S(value);
+				password.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -120,30 +120,30 @@ namespace CloudStorage
 
 		public String GetBasePath()
 		{
-			return basePath.K();
+			return basePath.GetText();
 		}
 
 		public void SetBasePath(String value) {
-			basePath.S(value);
-			if (basePath.W() > 0) {
-				if (basePath.ee("/")) {
-					basePath.n(0, basePath.W() - 1);
+			basePath.Set(value);
+			if (basePath.Length() > 0) {
+				if (basePath.EndsWith("/")) {
+					basePath.n(0, basePath.Length() - 1);
 				}
 
-				if (!basePath.eJ("")) {
-					basePath.v("");
+				if (!basePath.Contains("")) {
+					basePath.Append("");
 				}
 			}
 		}
 
 		public String GetServicePrincipal() {
-			return servicePrincipal.K();
+			return servicePrincipal.GetText();
 		}
 
 		public void SetServicePrincipal(String value)
 		{
 			if (!servicePrincipal.Z(value)) {
-				servicePrincipal.S(value);
+				servicePrincipal.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -157,14 +157,14 @@ namespace CloudStorage
 			String result;
 			if (request.H("CreatePermission")) {
 				if (request.a()) {
-					result = createPermission.K();
+					result = createPermission.GetText();
 					return result;
 				}
-				createPermission.S(request.U());
+				createPermission.Set(request.U());
 			}
 			else if (request.H("HomeDir") && request.a()) {
 				await this.GetHomeDirectoryAsync(ExtraBuffer);
-				result = ExtraBuffer.K();
+				result = ExtraBuffer.GetText();
 				return result;
 			}
 			else if (request.H("RecursiveDelete")) {
@@ -198,7 +198,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("DELETE", path, url);
 			AddHeader("recursive", (this.recursiveDelete ? "true" : "false"));
-			await this.SendCommandAsync(url.K(), 6, "");
+			await this.SendCommandAsync(url.GetText(), 6, "");
 		}
 
 		public async Task DownloadFileAsync(String filePath)
@@ -225,7 +225,7 @@ namespace CloudStorage
 			}
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl(op, path, url);
-			await this.SendCommandAsync(url.K(), method, "");
+			await this.SendCommandAsync(url.GetText(), method, "");
 
 			if (this.S()) {
 				TextBuffer2 body = new TextBuffer2();
@@ -238,7 +238,7 @@ namespace CloudStorage
 		{
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("GETCONTENTSUMMARY", path, url);
-			await this.SendCommandAsync(url.K(), 1, "");
+			await this.SendCommandAsync(url.GetText(), 1, "");
 			contentSummary.C();
 			await FillContentSummaryAsync(contentSummary);
 		}
@@ -262,10 +262,10 @@ namespace CloudStorage
 			StringList2 sources = new StringList2();
 
 			if (l("/", targetFilePath, 1) != 0) {
-				target.r('/');
+				target.Append('/');
 			}
 
-			target.v(targetFilePath);
+			target.Append(targetFilePath);
 
 			SplitValues(sourceFilePaths, ",", sources, true, false, true);
 			if (sources.U() == 0) {
@@ -275,24 +275,24 @@ namespace CloudStorage
 
 			for (int index = 0; index < sources.U(); index++) {
 				if (l("/", sources.U(index), 1) != 0) {
-					ExtraBuffer.S("/");
-					ExtraBuffer.v(sources.U(index));
-					sources.e(index, ExtraBuffer.K());
+					ExtraBuffer.Set("/");
+					ExtraBuffer.Append(sources.U(index));
+					sources.e(index, ExtraBuffer.GetText());
 				}
 			}
 
 			WriteJoinedValues(sources, ",", ExtraBuffer);
 
 			TextBuffer2 url = new TextBuffer2();
-			BuildOperationUrl("CONCAT", target.K(), url);
-			AddHeader("sources", ExtraBuffer.K());
-			await this.SendCommandAsync(url.K(), 2, "");
+			BuildOperationUrl("CONCAT", target.GetText(), url);
+			AddHeader("sources", ExtraBuffer.GetText());
+			await this.SendCommandAsync(url.GetText(), 2, "");
 		}
 
 		public async Task ListDirectoryAsync(String path) {
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("LISTSTATUS", path, url);
-			await this.SendCommandAsync(url.K(), 1, "");
+			await this.SendCommandAsync(url.GetText(), 1, "");
 
 			fileStatuses.Clear();
 			await this.ListStatusesAsync(path);
@@ -304,12 +304,12 @@ namespace CloudStorage
 			NormalizePath(newDirPath, ExtraBuffer);
 
 			TextBuffer2 url = new TextBuffer2();
-			BuildOperationUrl("MKDIRS", ExtraBuffer.K(), url);
-			AddHeaderIfValue("permission", createPermission.K());
+			BuildOperationUrl("MKDIRS", ExtraBuffer.GetText(), url);
+			AddHeaderIfValue("permission", createPermission.GetText());
 
-			await this.SendCommandAsync(url.K(), 5, "");
+			await this.SendCommandAsync(url.GetText(), 5, "");
 			CheckBooleanResult();
-			return ExtraBuffer.K();
+			return ExtraBuffer.GetText();
 		}
 
 		public async Task RenameAsync(String fromPath, String toPath) {
@@ -319,7 +319,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("RENAME", fromPath, url);
 			AddHeader("destination", toPath);
-			await SendCommandAsync(url.K(), 5, "");
+			await SendCommandAsync(url.GetText(), 5, "");
 			CheckBooleanResult();
 		}
 
@@ -337,7 +337,7 @@ namespace CloudStorage
 				AddHeaderInt("replication", replication);
 			}
 
-			await SendCommandAsync(url.K(), 5, "");
+			await SendCommandAsync(url.GetText(), 5, "");
 			CheckBooleanResult();
 		}
 
@@ -348,7 +348,7 @@ namespace CloudStorage
 				BuildOperationUrl("SETOWNER", path, url);
 				AddHeaderIfValue("owner", owner);
 				AddHeaderIfValue("group", group);
-				await SendCommandAsync(url.K(), 5, "");
+				await SendCommandAsync(url.GetText(), 5, "");
 			}
 		}
 
@@ -357,7 +357,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("SETPERMISSION", path, url);
 			AddHeaderIfValue("permission", permission);
-			await SendCommandAsync(url.K(), 5, "");
+			await SendCommandAsync(url.GetText(), 5, "");
 		}
 
 		public async Task SetTimesAsync(String path, long modificationTime, long accessTime) {
@@ -371,7 +371,7 @@ namespace CloudStorage
 				if (accessTime >= 0) {
 					AddHeaderLong("accesstime", accessTime);
 				}
-				await SendCommandAsync(url.K(), 5, "");
+				await SendCommandAsync(url.GetText(), 5, "");
 			}
 		}
 
@@ -385,7 +385,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildOperationUrl("TRUNCATE", filePath, url);
 			AddHeaderLong("newlength", newSize);
-			await SendCommandAsync(url.K(), 2, "");
+			await SendCommandAsync(url.GetText(), 2, "");
 			v("/json/boolean");
 			return v();
 		}
@@ -393,38 +393,38 @@ namespace CloudStorage
 		public async Task<String> PrepareUploadAsync(String newFilePath) {
 			ThrowIfEmpty(newFilePath, "NewFilePath must be specified when calling this method.", true);
 			NormalizePath(newFilePath, ExtraBuffer);
-			await WriteFileAsync(ExtraBuffer.K(), false, true);
+			await WriteFileAsync(ExtraBuffer.GetText(), false, true);
 
-			return ExtraBuffer.K();
+			return ExtraBuffer.GetText();
 		}
 
 		private void BuildOperationUrl(String op, String path, TextBuffer2 url)
 		{
 			TextBuffer2 encodedPath = new TextBuffer2();
-			encodedPath.S(path);
+			encodedPath.Set(path);
 
-			url.S(basePath.K());
+			url.Set(basePath.GetText());
 
 			if (l("/", path, 1) != 0) {
-				url.r('/');
+				url.Append('/');
 			}
 
-			url.eO(encodedPath.K());
+			url.eO(encodedPath.GetText());
 
 			url.r("%2F", "/");
 			AddHeader("op", op);
 		}
 
 		private void NormalizePath(String path, TextBuffer2 result) {
-			result.D();
+			result.Clear();
 			if (l("/", path, 1) != 0) {
-				result.r('/');
+				result.Append('/');
 			}
 
-			result.v(path);
+			result.Append(path);
 
-			if (result.W() > 1 && result.ee("/")) {
-				result.n(0, result.W() - 1);
+			if (result.Length() > 1 && result.EndsWith("/")) {
+				result.n(0, result.Length() - 1);
 			}
 		}
 
@@ -446,7 +446,7 @@ namespace CloudStorage
 
 				BeginTransfer(true);
 				iS(1);
-				await SendRequestAsync2(url.K(), 1, "", false);
+				await SendRequestAsync2(url.GetText(), 1, "", false);
 			}
 			finally
 			{
@@ -480,9 +480,9 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 
 			BuildOperationUrl("GETHOMEDIRECTORY", "", url);
-			await SendCommandAsync(url.K(), 1, "");
+			await SendCommandAsync(url.GetText(), 1, "");
 			v("/json/Path");
-			result.S(I());
+			result.Set(I());
 		}
 
 		protected internal async Task FetchFileStatusAsync(String path, FileStatus status) {
@@ -490,18 +490,18 @@ namespace CloudStorage
 			TextBuffer2 url;
 
 			NormalizePath(path, normalizedPath);
-			BuildOperationUrl("GETFILESTATUS", normalizedPath.K(), url = new TextBuffer2());
+			BuildOperationUrl("GETFILESTATUS", normalizedPath.GetText(), url = new TextBuffer2());
 
-			await SendCommandAsync(url.K(), 1, "");
+			await SendCommandAsync(url.GetText(), 1, "");
 			await FillFileStatusAsync("/json/FileStatus", status);
 
-			status.W(normalizedPath.K());
+			status.W(normalizedPath.GetText());
 
-			if (normalizedPath.W() > 1) {
+			if (normalizedPath.Length() > 1) {
 				int slash = normalizedPath.el('/');
 				if (slash > -1) {
 					normalizedPath.C(slash + 1);
-					status.H(normalizedPath.K());
+					status.H(normalizedPath.GetText());
 				}
 			}
 		}
@@ -540,13 +540,13 @@ namespace CloudStorage
 				{
 					TextBuffer2 item = new TextBuffer2();
 					X(typeQuotaPath, index);
-					item.S(I());
+					item.Set(I());
 					q(typeQuotaPath, index, "/quota");
 					long quota = Z();
 					q(typeQuotaPath, index, "/consumed");
 					long consumed = Z();
 
-					summary.R(quota, item.K(), consumed);
+					summary.R(quota, item.GetText(), consumed);
 
 					item = null;
 					index++;
@@ -559,11 +559,11 @@ namespace CloudStorage
 
 			int count;
 			if (l("/", path, 1) != 0) {
-				parentPath.r('/');
+				parentPath.Append('/');
 			}
-			parentPath.v(path);
-			if (!parentPath.ee("/")) {
-				parentPath.r('/');
+			parentPath.Append(path);
+			if (!parentPath.EndsWith("/")) {
+				parentPath.Append('/');
 			}
 
 			v("/json/FileStatuses/FileStatus");
@@ -577,9 +577,9 @@ namespace CloudStorage
 				FileStatus status = new FileStatus();
 				itemPath.I("/json/FileStatuses/FileStatus/[%d]", index);
 
-				await FillFileStatusAsync(itemPath.K(), status);
+				await FillFileStatusAsync(itemPath.GetText(), status);
 
-				status.J(parentPath.K());
+				status.J(parentPath.GetText());
 				fileStatuses.Add(status);
 				FireResourceList(status.I(), status.x(), status.J(),
 				                 status.v(), status.b(),
@@ -612,8 +612,8 @@ namespace CloudStorage
 			if (await t(jsonPath, "/pathSuffix")) {
 				TextBuffer2 suffix = new TextBuffer2();
 
-				suffix.S(I());
-				status.H(suffix.K());
+				suffix.Set(I());
+				status.H(suffix.GetText());
 			}
 
 			if (await t(jsonPath, "/owner")) {
@@ -659,13 +659,13 @@ namespace CloudStorage
 			BuildOperationUrl(op, path, location);
 			if (C(op, "CREATE") == 0) {
 				AddHeader("overwrite", (Overwrite ? "true" : "false"));
-				AddHeaderIfValue("permission", createPermission.K());
+				AddHeaderIfValue("permission", createPermission.GetText());
 			}
 			AddHeader("noredirect", "true");
-			await SendCommandAsync(location.K(), method, "");
+			await SendCommandAsync(location.GetText(), method, "");
 
 			bool found = await c("/json/Location", location);
-			if (!found || location.W() == 0) {
+			if (!found || location.Length() == 0) {
 				throw new ApiException(600, "Server didn't redirect to a data node.");
 			}
 		}
@@ -679,9 +679,9 @@ namespace CloudStorage
 			if (allowEncryption && (size > 0L || UploadStream != null) && IsEncryptionConfigured())
 			{
 				GenerateTempPath(tempPath);
-				await ProcessFileAsync(tempPath.K(), true, contentBuffer, UploadStream);
+				await ProcessFileAsync(tempPath.GetText(), true, contentBuffer, UploadStream);
 				tempCreated = true;
-				size = GetFileSize(tempPath.K());
+				size = GetFileSize(tempPath.GetText());
 			}
 			
 			try
@@ -691,15 +691,15 @@ namespace CloudStorage
 				ClearLogs();
 				await GetCreateLocationAsync(path, (append ? "APPEND" : "CREATE"), location);
 
-				bool sendBuffer = await CanSkipUploadAsync(tempPath.K());
+				bool sendBuffer = await CanSkipUploadAsync(tempPath.GetText());
 
 				int method = (append ? 2 : 5);
 				useLocationUrl = true;
 				BeginNestedProgress(size);
 				if (sendBuffer) {
-					await WriteBytesAsync(location.K(), method, contentBuffer.b(), contentBuffer.r(), true);
+					await WriteBytesAsync(location.GetText(), method, contentBuffer.b(), contentBuffer.r(), true);
 				} else {
-					await SendCommandAsync(location.K(), method, "");
+					await SendCommandAsync(location.GetText(), method, "");
 				}
 			}
 			finally
@@ -707,7 +707,7 @@ namespace CloudStorage
 				LogRequestResponse = false;
 				EndProgress();
 				if (tempCreated)
-					DeleteFileQuietly(tempPath.K());
+					DeleteFileQuietly(tempPath.GetText());
 
 				ResetTransfer();
 			}
@@ -726,7 +726,7 @@ namespace CloudStorage
 			}
 			else if (authMechanism == 5) {
 				ig(6);
-				base.GB(userName.K());
+				base.GB(userName.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
@@ -741,8 +741,8 @@ namespace CloudStorage
 				else {
 					throw new ApiException(202, "Unknown AuthMechanism.");
 				}
-				base.ir(servicePrincipal.K());
-				base.@in(password.K());
+				base.ir(servicePrincipal.GetText());
+				base.@in(password.GetText());
 			}
 		}
 
@@ -757,13 +757,13 @@ namespace CloudStorage
 		}
 
 		private void BuildRequestUrl(String url, TextBuffer2 result) {
-			result.S(url);
+			result.Set(url);
 			result.I();
 			if (useLocationUrl)
 				return;
 
-			if (authMechanism == 1 && servicePrincipal.W() > 0) {
-				AddHeader("user.name", servicePrincipal.K());
+			if (authMechanism == 1 && servicePrincipal.Length() > 0) {
+				AddHeader("user.name", servicePrincipal.GetText());
 			}
 			this.AddRequestParams(false);
 
@@ -775,27 +775,27 @@ namespace CloudStorage
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
 				for (int index = 0; index < pairs.U(); index++) {
-					name.S(pairs.U(index));
+					name.Set(pairs.U(index));
 					int equals = name.eM('=');
-					if (equals < 0 || equals >= name.W() - 1) {
-						value.D();
+					if (equals < 0 || equals >= name.Length() - 1) {
+						value.Clear();
 					}
 					else if (equals > 0) {
-						value.S(name.ek(equals + 1));
+						value.Set(name.ek(equals + 1));
 						name.n(0, equals);
 					}
 					else {
 						continue;
 					}
-					AddHeader(name.K(), value.K());
+					AddHeader(name.GetText(), value.GetText());
 				}
 			}
 
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
-				result.r(index > 0 ? '&' : '?');
+				result.Append(index > 0 ? '&' : '?');
 				result.eO(param.x());
-				result.r('=');
+				result.Append('=');
 				result.eO(param.I());
 			}
 		}
@@ -808,9 +808,9 @@ namespace CloudStorage
 			try
 			{
 				BuildRequestUrl(url, requestUrl);
-				await J(StringUtil2.VS(requestUrl.K()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				await J(StringUtil2.VS(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 
-				base.LW(requestUrl.K());
+				base.LW(requestUrl.GetText());
 				x(data, 0, length);
 				await SendWithRetryAsync(method, retry);
 			}
@@ -835,24 +835,24 @@ namespace CloudStorage
 
 			try
 			{
-				due.p(response.K());
+				due.p(response.GetText());
 				await due.LP();
 				due.C("/json/RemoteException/exception");
 				message.I("Server Error [%s]", I());
 				if (await l("/json/RemoteException/message")) {
-					message.v(": ");
-					message.v(I());
+					message.Append(": ");
+					message.Append(I());
 				}
 			}
 			catch (Exception)
 			{
-				message.n(response.r());
+				message.Append(response.GetText());
 			}
 
-			if (message.eJ("SecurityException") || message.eJ("AccessControlException")) {
-				throw new ApiException(603, message.K());
+			if (message.Contains("SecurityException") || message.Contains("AccessControlException")) {
+				throw new ApiException(603, message.GetText());
 			}
-			throw new ApiException(600, message.K());
+			throw new ApiException(600, message.GetText());
 		}
 
 		public void FireResourceList(String name, String path, int resourceType, long size, long modifiedTime, long accessedTime, String owner, String group, String permission, int replication) {

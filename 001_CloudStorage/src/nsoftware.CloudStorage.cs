@@ -86,27 +86,27 @@ namespace CloudStorage {
             thumbnailSize = 1;
             this.LX("application/json");
             requestOptions.J();
-            filePath.D();
-            workBuffer.D();
-            tokenBuffer.D();
-            cursor.D();
-            revisionId.D();
-            fileId.D();
+            filePath.Clear();
+            workBuffer.Clear();
+            tokenBuffer.Clear();
+            cursor.Clear();
+            revisionId.Clear();
+            fileId.Clear();
             // Lists are cleared in place rather than replaced. This way the lists returned by
             // GetSearchFilters, GetPreviewEntries and GetTagList stay the ones this client uses
             // after a reset.
             searchFilters.Clear();
             previewEntries.Clear();
             content.l();
-            searchQuery.D();
-            folderScope.D();
-            locale.D();
-            linkPassword.D();
+            searchQuery.Clear();
+            folderScope.Clear();
+            locale.Clear();
+            linkPassword.Clear();
             tagList.Clear();
-            rootNamespaceId.D();
-            lastResponse.D();
-            destinationPath.D();
-            accessToken.D();
+            rootNamespaceId.Clear();
+            lastResponse.Clear();
+            destinationPath.Clear();
+            accessToken.Clear();
             // Sets the same authorize and token endpoints as the constructor, so a reset leaves
             // the flow pointed at them again.
             oauthFlow.g("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
@@ -120,14 +120,14 @@ namespace CloudStorage {
         public override void SetAccessToken(string value) {
             // The token is kept in a local buffer as well as in the base class. GetAccessToken
             // reads only the local copy.
-            accessToken.S(value);
+            accessToken.Set(value);
             base.SetAccessToken(value);
         }
         public override string GetAccessToken() {
-            return accessToken.K();
+            return accessToken.GetText();
         }
         public string GetFilePath() {
-            return filePath.K();
+            return filePath.GetText();
         }
         public void SetFilePath(string value) {
             // A file path and a file Id are not held together. Setting a path, when this check
@@ -135,7 +135,7 @@ namespace CloudStorage {
             if (this.W(value) > 0 && this.W(GetFileId()) > 0) {
                 SetFileId("");
             }
-            filePath.S(value);
+            filePath.Set(value);
         }
         public int GetCreateLinkVisibility() {
             return createLinkVisibility;
@@ -153,14 +153,14 @@ namespace CloudStorage {
             downloadType = value;
         }
         public string GetRevisionId() {
-            return revisionId.K();
+            return revisionId.GetText();
         }
         public void SetRevisionId(string value) {
             // Only a non-empty value is checked. IsRevision needs the "rev:" prefix and at least
             // one character after it. A rejected value throws and leaves the stored revision
             // unchanged.
             if (this.W(value) > 0 && !IsRevision(value)) throw new ApiException(202, "Invalid revision Id, must start with \"rev:\".");
-            revisionId.S(value);
+            revisionId.Set(value);
         }
         public int GetListRevisionsMode() {
             return listRevisionsMode;
@@ -197,7 +197,7 @@ namespace CloudStorage {
             maxSearchResults = value;
         }
         public string GetFileId() {
-            return fileId.K();
+            return fileId.GetText();
         }
         public void SetFileId(string value) {
             // Mirror of SetFilePath. Here the clearing goes through SetFilePath, so it runs that
@@ -205,7 +205,7 @@ namespace CloudStorage {
             if (this.W(value) > 0 && this.W(GetFilePath()) > 0) {
                 this.SetFilePath("");
             }
-            fileId.S(value);
+            fileId.Set(value);
         }
         public ObjectList2 GetSearchFilters() {
             return searchFilters;
@@ -223,25 +223,25 @@ namespace CloudStorage {
             content.I(value);
         }
         public string GetSearchQuery() {
-            return searchQuery.K();
+            return searchQuery.GetText();
         }
         public void SetSearchQuery(string value) {
-            searchQuery.S(value);
+            searchQuery.Set(value);
         }
         public ObjectList2 GetPreviewEntries() {
             return previewEntries;
         }
         public string GetFolderScope() {
-            return folderScope.K();
+            return folderScope.GetText();
         }
         public void SetFolderScope(string value) {
-            folderScope.S(value);
+            folderScope.Set(value);
         }
         public string GetLocale() {
-            return locale.K();
+            return locale.GetText();
         }
         public void SetLocale(string value) {
-            locale.S(value);
+            locale.Set(value);
         }
         public int GetSearchMode() {
             return searchMode;
@@ -251,10 +251,10 @@ namespace CloudStorage {
             searchMode = value;
         }
         public string GetLinkPassword() {
-            return linkPassword.K();
+            return linkPassword.GetText();
         }
         public void SetLinkPassword(string value) {
-            linkPassword.S(value);
+            linkPassword.Set(value);
         }
         public bool IsOverwriteEnabled() {
             return overwriteEnabled;
@@ -263,10 +263,10 @@ namespace CloudStorage {
             overwriteEnabled = value;
         }
         public string GetRootNamespaceId() {
-            return rootNamespaceId.K();
+            return rootNamespaceId.GetText();
         }
         public void SetRootNamespaceId(string value) {
-            rootNamespaceId.S(value);
+            rootNamespaceId.Set(value);
         }
         public ObjectList2 GetTagList() {
             return tagList;
@@ -295,10 +295,10 @@ namespace CloudStorage {
             thumbnailSize = value;
         }
         public string GetDestinationPath() {
-            return destinationPath.K();
+            return destinationPath.GetText();
         }
         public void SetDestinationPath(string value) {
-            destinationPath.S(value);
+            destinationPath.Set(value);
         }
         public OAuthConfig GetAuthSession() {
             return oauthFlow.H();
@@ -416,33 +416,33 @@ namespace CloudStorage {
         /// </summary>
         private void ValidatePath(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) {
             TextBuffer2 text = new TextBuffer2();
-            text.S(value);
-            if (text.W() > 0 && text.eb(text.W() - 1) == '/') {
-                text.n(0, text.W() - 1);
+            text.Set(value);
+            if (text.Length() > 0 && text.eb(text.Length() - 1) == '/') {
+                text.n(0, text.Length() - 1);
             }
-            bool valid = (allowEmpty && text.W() == 0)
-                || (allowIdPath && IsIdPath(text.K()))
-                || (allowId && IsId(text.K()))
-                || (allowRevision && IsRevision(text.K()));
+            bool valid = (allowEmpty && text.Length() == 0)
+                || (allowIdPath && IsIdPath(text.GetText()))
+                || (allowId && IsId(text.GetText()))
+                || (allowRevision && IsRevision(text.GetText()));
             if (valid) {
-                output.S(text.K());
+                output.Set(text.GetText());
             } else {
                 // The plain-path route is tried only when allowRelative is set and the value is
                 // not empty. A leading '/' is written first when the value lacks one, and the
                 // result has to pass IsValidPath. On failure, output is cleared again so no
                 // half-built path is left in it.
-                if (allowRelative && text.W() > 0) {
+                if (allowRelative && text.Length() > 0) {
                     if (!(text.eb(0) == '/')) {
-                        output.S("/");
+                        output.Set("/");
                     }
-                    output.v(text.K());
-                    if (IsValidPath(output.K())) return;
-                    output.D();
+                    output.Append(text.GetText());
+                    if (IsValidPath(output.GetText())) return;
+                    output.Clear();
                 }
                 // The message quotes the caller's original value, not the trimmed copy. When the
                 // relative route was not tried, output is left as the caller passed it.
                 text.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
-                throw new ApiException(604, text.K());
+                throw new ApiException(604, text.GetText());
             }
         }
         private UploadPlan FindPreviewEntry(string key) {
@@ -481,21 +481,21 @@ namespace CloudStorage {
         private void FormatVisibility(int value, TextBuffer2 output) {
             switch (value) {
                 case 1:
-                    output.S("team_only");
+                    output.Set("team_only");
                     break;
                 case 2:
-                    output.S("password");
+                    output.Set("password");
                     break;
                 case 3:
-                    output.S("team_and_password");
+                    output.Set("team_and_password");
                     break;
                 case 4:
-                    output.S("shared_folder_only");
+                    output.Set("shared_folder_only");
                     break;
                 // Covers 0 and every value outside 1 to 4, so an out-of-range number is written as
                 // "public" rather than rejected.
                 default:
-                    output.S("public");
+                    output.Set("public");
                     break;
             }
         }
@@ -503,65 +503,65 @@ namespace CloudStorage {
             // Only 1 maps to "path" and 2 to "id". Every other value, 0 included, throws
             // ApiException 508.
             if (value == 1) {
-                output.S("path");
+                output.Set("path");
             } else if (value == 2) {
-                output.S("id");
+                output.Set("id");
             } else throw new ApiException(508, "Invalid list revisions mode.");
         }
         private void FormatEntryState(int value, TextBuffer2 output) {
             // 1 is written as "deleted"; every other value, not only 0, is written as "active".
-            if (value == 1) output.S("deleted"); else output.S("active");
+            if (value == 1) output.Set("deleted"); else output.Set("active");
         }
         protected internal System.Threading.Tasks.Task ProcessEntryAsync(string path, UploadPlan options) {
             return GetMetadataAsync(path, options);
         }
         private void FormatThumbnailFormat(int value, TextBuffer2 output) {
             // 1 gives "png"; 0, the default, and any other value give "jpeg".
-            if (value == 1) output.S("png"); else output.S("jpeg");
+            if (value == 1) output.Set("png"); else output.Set("jpeg");
         }
         private void FormatThumbnailMode(int value, TextBuffer2 output) {
             switch (value) {
                 case 1:
-                    output.S("bestfit");
+                    output.Set("bestfit");
                     break;
                 case 2:
-                    output.S("fitone_bestfit");
+                    output.Set("fitone_bestfit");
                     break;
                 // 0, the default, and any value outside 1 and 2 give "strict".
                 default:
-                    output.S("strict");
+                    output.Set("strict");
                     break;
             }
         }
         private void FormatThumbnailSize(int value, TextBuffer2 output) {
             switch (value) {
                 case 0:
-                    output.S("w32h32");
+                    output.Set("w32h32");
                     break;
                 case 2:
-                    output.S("w128h128");
+                    output.Set("w128h128");
                     break;
                 case 3:
-                    output.S("w256h256");
+                    output.Set("w256h256");
                     break;
                 case 4:
-                    output.S("w480h320");
+                    output.Set("w480h320");
                     break;
                 case 5:
-                    output.S("w640h480");
+                    output.Set("w640h480");
                     break;
                 case 6:
-                    output.S("w960h640");
+                    output.Set("w960h640");
                     break;
                 case 7:
-                    output.S("w1024h768");
+                    output.Set("w1024h768");
                     break;
                 case 8:
-                    output.S("w2048h1536");
+                    output.Set("w2048h1536");
                     break;
                 // Reached by 1, the default size, and by any value outside 0 to 8.
                 default:
-                    output.S("w64h64");
+                    output.Set("w64h64");
                     break;
             }
         }
@@ -607,7 +607,7 @@ namespace CloudStorage {
             return UploadChunkAsync(chunk, offset);
         }
         private void BuildRequestUrl(string url, TextBuffer2 output) {
-            output.S(url);
+            output.Set(url);
             output.I();
             // While rawRequest is set, the url is used as given: search filters are not registered
             // and its query string is not rebuilt. ResetTransferState clears the flag.
@@ -629,18 +629,18 @@ namespace CloudStorage {
                 TextBuffer2 value = new TextBuffer2();
                 int partIndex = 0;
                 while (partIndex < parts.U()) {
-                    name.S(parts.U(partIndex));
+                    name.Set(parts.U(partIndex));
                     int separator = name.eM('=');
                     // A part with no '=', or whose '=' is its last character, is registered whole
                     // as the name with an empty value. A part beginning with '=' matches neither
                     // branch and is dropped.
-                    if (separator < 0 || !(separator < name.W() - 1)) {
-                        value.D();
-                        jR(name.K(), value.K());
+                    if (separator < 0 || !(separator < name.Length() - 1)) {
+                        value.Clear();
+                        jR(name.GetText(), value.GetText());
                     } else if (separator > 0) {
-                        value.S(name.ek(separator + 1));
+                        value.Set(name.ek(separator + 1));
                         name.n(0, separator);
-                        jR(name.K(), value.K());
+                        jR(name.GetText(), value.GetText());
                     }
                     partIndex++;
                 }
@@ -649,9 +649,9 @@ namespace CloudStorage {
             // parameters were collected, the url is left without a query string.
             for (int index = 0; index < icp.Count; index++) {
                 QueryParam param = (QueryParam)icp[index];
-                output.r(index > 0 ? '&' : '?');
+                output.Append(index > 0 ? '&' : '?');
                 output.eO(param.x());
-                output.r('=');
+                output.Append('=');
                 output.eO(param.I());
             }
         }

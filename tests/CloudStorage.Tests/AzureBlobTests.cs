@@ -67,7 +67,7 @@ namespace CloudStorage.Tests {
         var h = (QueryParam)headerList[i];
         if (h.x() == "Content-Type") req.ContentType = h.I(); else req.Headers[h.x()] = h.I();
       }
-      req.Headers["Authorization"] = auth.K();
+      req.Headers["Authorization"] = auth.GetText();
       if (body != null) {
         req.ContentLength = body.Length;
         using (var s = req.GetRequestStream()) s.Write(body, 0, body.Length);
@@ -84,9 +84,9 @@ namespace CloudStorage.Tests {
       var blob = new TextBuffer2("/scans/");
       SharedKeySigner.C("Batch 7/page1.txt", blob);
       byte[] data = Encoding.UTF8.GetBytes("page 1 of batch 7");
-      Send(azurite.Key, "PUT", blob.K(), "", data, "x-ms-blob-type", "BlockBlob", "Content-Type", "text/plain");
+      Send(azurite.Key, "PUT", blob.GetText(), "", data, "x-ms-blob-type", "BlockBlob", "Content-Type", "text/plain");
       Assert.Contains("<Name>Batch 7/page1.txt</Name>", Send(azurite.Key, "GET", "/scans", "restype=container&comp=list", null));
-      Assert.Equal("page 1 of batch 7", Send(azurite.Key, "GET", blob.K(), "", null));
+      Assert.Equal("page 1 of batch 7", Send(azurite.Key, "GET", blob.GetText(), "", null));
     }
   }
 }
