@@ -23,16 +23,16 @@ namespace CloudStorage {
 		/// </summary>
 		public void ClearAll()
 		{
-			clientId.n();
-			this.clientSecret.n();
-			redirectUri.n();
-			this.scope.n();
+			clientId.Clear();
+			this.clientSecret.Clear();
+			redirectUri.Clear();
+			this.scope.Clear();
 			authMechanism = 0;
-			audience.n();
-			username.n();
-			password.n();
-			realm.n();
-			this.issuer.n();
+			audience.Clear();
+			username.Clear();
+			password.Clear();
+			realm.Clear();
+			this.issuer.Clear();
 		}
 
 		public string ClientIdValue()
@@ -42,7 +42,7 @@ namespace CloudStorage {
 
 		public void SetClientId(string value)
 		{
-			clientId.I(value);
+			clientId.Set(value);
 		}
 
 		public string ClientSecretValue()
@@ -52,7 +52,7 @@ namespace CloudStorage {
 
 		public void SetClientSecret(string value)
 		{
-			this.clientSecret.I(value);
+			this.clientSecret.Set(value);
 		}
 		public string RedirectUriValue()
 		{
@@ -61,7 +61,7 @@ namespace CloudStorage {
 
 		public void SetRedirectUri(string value)
 		{
-			redirectUri.I(value);
+			redirectUri.Set(value);
 		}
 
 		public string ScopeValue()
@@ -71,7 +71,7 @@ namespace CloudStorage {
 
 		public void SetScope(string value)
 		{
-			this.scope.I(value);
+			this.scope.Set(value);
 		}
 
 		public int AuthMechanismValue()
@@ -95,7 +95,7 @@ namespace CloudStorage {
 
 		public void SetAudience(string value)
 		{
-			audience.I(value);
+			audience.Set(value);
 		}
 
 		public string UsernameValue()
@@ -105,7 +105,7 @@ namespace CloudStorage {
 
 		public void SetUsername(string value)
 		{
-			username.I(value);
+			username.Set(value);
 		}
 		public string PasswordValue()
 		{
@@ -114,7 +114,7 @@ namespace CloudStorage {
 
 		public void SetPassword(string value)
 		{
-			password.I(value);
+			password.Set(value);
 		}
 
 		public string RealmValue()
@@ -124,7 +124,7 @@ namespace CloudStorage {
 
 		public void SetRealm(string value)
 		{
-			realm.I(value);
+			realm.Set(value);
 		}
 
 		public string IssuerValue()
@@ -134,7 +134,7 @@ namespace CloudStorage {
 
 		public void SetIssuer(string value)
 		{
-			this.issuer.I(value);
+			this.issuer.Set(value);
 		}
 
 		/// <summary>

@@ -85,38 +85,38 @@ namespace CloudStorage {
 			simpleUploadLimit = 268435456L;
 			storePrefixList = false;
 			useHttps = true;
-			accessKey.n ();
+			accessKey.Clear ();
 			signedIdentifiers.Clear ();
-			account.n ();
-			apiVersion.I ("2019-12-12");
+			account.Clear ();
+			apiVersion.Set ("2019-12-12");
 			blobs.Clear ();
 			blobData.q ();
-			delimiter.n ();
-			blobMarker.n ();
+			delimiter.Clear ();
+			blobMarker.Clear ();
 			blocks.Clear ();
-			blockListSeparator.I (",");
-			container.n ();
+			blockListSeparator.Set (",");
+			container.Clear ();
 			containers.Clear ();
-			containerMarker.n ();
-			this.copyId.n ();
-			copyProgress.n ();
-			copySourceUrl.n ();
-			this.copyStatus.n ();
-			copyStatusDesc.n ();
-			dateFormat.n ();
-			endpoint.I (".core.windows.net");
-			ifMatch.n ();
-			leaseId.n ();
+			containerMarker.Clear ();
+			this.copyId.Clear ();
+			copyProgress.Clear ();
+			copySourceUrl.Clear ();
+			this.copyStatus.Clear ();
+			copyStatusDesc.Clear ();
+			dateFormat.Clear ();
+			endpoint.Set (".core.windows.net");
+			ifMatch.Clear ();
+			leaseId.Clear ();
 			metadata.Clear ();
-			uploadBlobName.n ();
-			prefix.n ();
-			previousSnapshot.n ();
+			uploadBlobName.Clear ();
+			prefix.Clear ();
+			previousSnapshot.Clear ();
 			pageRanges.Clear ();
 			this.queryParameters.Clear ();
-			sharedAccessSignature.n ();
-			this.snapshot.n ();
-			authorization.n ();
-			this.otherHeaders.n ();
+			sharedAccessSignature.Clear ();
+			this.snapshot.Clear ();
+			authorization.Clear ();
+			this.otherHeaders.Clear ();
 			oauth.ConfigureParams ("", "", "");
 		}
 
@@ -125,7 +125,7 @@ namespace CloudStorage {
 		}
 
 		public void SetAccessKey (string value) {
-			accessKey.I (value);
+			accessKey.Set (value);
 		}
 
 		public ObjectList GetSignedIdentifiers () {
@@ -137,7 +137,7 @@ namespace CloudStorage {
 		}
 
 		public void SetAccount (string value) {
-			account.I (value);
+			account.Set (value);
 		}
 
 		public string GetApiVersion () {
@@ -145,7 +145,7 @@ namespace CloudStorage {
 		}
 
 		public void SetApiVersion (string value) {
-			apiVersion.I (value);
+			apiVersion.Set (value);
 		}
 
 		public string GetAuthorization () {
@@ -153,7 +153,7 @@ namespace CloudStorage {
 		}
 
 		public void SetAuthorization (string value) {
-			authorization.I (value);
+			authorization.Set (value);
 		}
 
 		public ObjectList GetBlobs () {
@@ -173,7 +173,7 @@ namespace CloudStorage {
 		}
 
 		public void SetDelimiter (string value) {
-			delimiter.I (value);
+			delimiter.Set (value);
 		}
 
 		public string GetBlobMarker () {
@@ -181,7 +181,7 @@ namespace CloudStorage {
 		}
 
 		public void SetBlobMarker (string value) {
-			blobMarker.I (value);
+			blobMarker.Set (value);
 		}
 
 		public ObjectList GetBlocks () {
@@ -196,9 +196,9 @@ namespace CloudStorage {
 		/// Every "/" is removed from the container name.
 		/// </summary>
 		public void SetContainer (string value) {
-			container.I (value);
-			container.S ("/", "");
-			container.g ();
+			container.Set (value);
+			container.Replace ("/", "");
+			container.Trim ();
 		}
 
 		public ObjectList GetContainers () {
@@ -210,7 +210,7 @@ namespace CloudStorage {
 		}
 
 		public void SetContainerMarker (string value) {
-			containerMarker.I (value);
+			containerMarker.Set (value);
 		}
 
 		public string GetEndpoint () {
@@ -222,12 +222,12 @@ namespace CloudStorage {
 		/// removed, so ".core.windows.net/" becomes ".core.windows.net".
 		/// </summary>
 		public void SetEndpoint (string value) {
-			endpoint.I (value);
-			endpoint.l ();
-			if (endpoint.T () == 0) {
-				endpoint.I (".core.windows.net");
-			} else if (endpoint.ee ("/")) {
-				endpoint.T (0, endpoint.T () - 1);
+			endpoint.Set (value);
+			endpoint.Trim ();
+			if (endpoint.Length () == 0) {
+				endpoint.Set (".core.windows.net");
+			} else if (endpoint.EndsWith ("/")) {
+				endpoint.KeepRange (0, endpoint.Length () - 1);
 			}
 		}
 
@@ -236,7 +236,7 @@ namespace CloudStorage {
 		}
 
 		public void SetLeaseId (string value) {
-			leaseId.I (value);
+			leaseId.Set (value);
 		}
 
 		private int GetMaxResults () {
@@ -258,7 +258,7 @@ namespace CloudStorage {
 		}
 
 		public void SetResponseHeaders (string value) {
-			this.otherHeaders.I (value);
+			this.otherHeaders.Set (value);
 		}
 
 		public ObjectList GetPageRanges () {
@@ -270,7 +270,7 @@ namespace CloudStorage {
 		}
 
 		public void SetPrefix (string value) {
-			prefix.I (value);
+			prefix.Set (value);
 		}
 
 		public ObjectList GetQueryParameters () {
@@ -282,7 +282,7 @@ namespace CloudStorage {
 		}
 
 		public void SetRange (string value) {
-			R.I (value);
+			R.Set (value);
 		}
 
 		public string GetSharedAccessSignature () {
@@ -304,7 +304,7 @@ namespace CloudStorage {
 		}
 
 		public void SetSnapshot (string value) {
-			this.snapshot.I (value);
+			this.snapshot.Set (value);
 		}
 
 		public bool GetStorePrefixList () {
@@ -383,7 +383,7 @@ namespace CloudStorage {
 				return ((BlobItem) blobs [index]).LV ();
 			} else if (setting.l ("BlockListStringSeparator")) {
 				if (setting.p ()) return blockListSeparator.M ();
-				blockListSeparator.I (setting.e ());
+				blockListSeparator.Set (setting.e ());
 			} else if (setting.l ("CopyId") && setting.p ()) {
 				return this.copyId.M ();
 			} else if (setting.l ("CopyProgress") && setting.p ()) {
@@ -392,7 +392,7 @@ namespace CloudStorage {
 				return this.copyStatus.M ();
 			} else if (setting.l ("CopySourceURL")) {
 				if (setting.p ()) return copySourceUrl.M ();
-				copySourceUrl.I (setting.e ());
+				copySourceUrl.Set (setting.e ());
 			} else if (setting.l ("CopyStatusDesc") && setting.p ()) {
 				return copyStatusDesc.M ();
 			} else if (setting.l ("EncodeBlockIds")) {
@@ -403,7 +403,7 @@ namespace CloudStorage {
 				this.SetEndpoint (setting.e ());
 			} else if (setting.l ("IfMatch")) {
 				if (setting.p ()) return ifMatch.M ();
-				ifMatch.I (setting.e ());
+				ifMatch.Set (setting.e ());
 			} else if (setting.l ("IncludeSnapshots")) {
 				if (setting.p ()) return includeSnapshots ? "True" : "False";
 				includeSnapshots = setting.g ();
@@ -435,7 +435,7 @@ namespace CloudStorage {
 				return this.prefixList.x ().ToString () ?? "";
 			} else if (setting.l ("PreviousSnapshot")) {
 				if (setting.p ()) return previousSnapshot.M ();
-				previousSnapshot.I (setting.e ());
+				previousSnapshot.Set (setting.e ());
 			} else if (setting.l ("SendMetadata")) {
 				if (setting.p ()) return sendMetadata ? "True" : "False";
 				sendMetadata = setting.g ();
@@ -450,7 +450,7 @@ namespace CloudStorage {
 				sendMetadataOnSnapshot = setting.g ();
 			} else if (setting.l ("SharedAccessSignature")) {
 				if (setting.p ()) return sharedAccessSignature.M ();
-				sharedAccessSignature.I (setting.e ());
+				sharedAccessSignature.Set (setting.e ());
 			} else if (setting.l ("SimpleUploadLimit")) {
 				if (setting.p ()) return GetSimpleUploadLimit ().ToString () ?? "";
 				this.SetSimpleUploadLimit (setting.a ());
@@ -459,7 +459,7 @@ namespace CloudStorage {
 				this.SetStorePrefixList (setting.g ());
 			} else if (setting.l ("DateFormat")) {
 				if (setting.p ()) return dateFormat.M ();
-				dateFormat.I (setting.e ());
+				dateFormat.Set (setting.e ());
 			} else if (oauth != null && oauth.IsUnknownProperty (setting)) {
 				return oauth.ProcessSetting (setting);
 			} else if (setting.l ("LogLevel")) {
@@ -533,7 +533,7 @@ namespace CloudStorage {
 			this.BuildUrl (container.M (), pageBlob, url);
 			Jm ("comp", "page");
 			this.q ("x-ms-page-write", "clear");
-			rdf.K ("bytes=%lld-%lld", new object[] { byteOffset, end});
+			rdf.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
 			this.q ("x-ms-range", rdf.M ());
 			JY ("x-ms-lease-id", leaseId.M ());
 			JY ("If-Match", ifMatch.M ());
@@ -548,14 +548,14 @@ namespace CloudStorage {
 		/// otherwise it returns empty.
 		/// </summary>
 		public string StartCopyBlob (string srcBlob, string destBlob, string destContainer) {
-			if (copySourceUrl.T () == 0) {
+			if (copySourceUrl.Length () == 0) {
 				CheckContainer ();
 				this.Z (srcBlob, "SrcBlob must be specified when calling this method.", true);
-			} else if (container.T () == 0 && ((StringUtil) this).I (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
+			} else if (container.Length () == 0 && ((StringUtil) this).I (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
 			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 
-			if (copySourceUrl.T () > 0) {
+			if (copySourceUrl.Length () > 0) {
 				this.q ("x-ms-copy-source", copySourceUrl.M ());
 			} else {
 				// The source URL is always built with https, whatever UseHttps is set to. The
@@ -568,9 +568,9 @@ namespace CloudStorage {
 				} finally {
 					useHttps = oldUseHttps;
 				}
-				if (this.snapshot.T () > 0) {
-					url.v ("?snapshot=" );
-					url.eK (this.snapshot.M ());
+				if (this.snapshot.Length () > 0) {
+					url.Append ("?snapshot=" );
+					url.AppendUrlEncoded (this.snapshot.M ());
 				}
 
 				this.q ("x-ms-copy-source", url.M ());
@@ -578,8 +578,8 @@ namespace CloudStorage {
 
 			// DestContainer, when given, overrides the Container property for the destination
 			// only. The source still uses Container.
-			rdf.I (((StringUtil) this).I (destContainer) > 0 ? destContainer : container.M ());
-			rdf.g ();
+			rdf.Set (((StringUtil) this).I (destContainer) > 0 ? destContainer : container.M ());
+			rdf.Trim ();
 			this.BuildUrl (rdf.M (), destBlob, url);
 			JY ("x-ms-lease-id", leaseId.M ());
 			if (sendMetadataOnCopy) {
@@ -595,7 +595,7 @@ namespace CloudStorage {
 
 			a (url.M (), 5, "");
 			ReadCopyHeaders ();
-			return this.copyStatus.Z ("pending") ? this.copyId.M () : "";
+			return this.copyStatus.EqualsIgnoreCase ("pending") ? this.copyId.M () : "";
 		}
 
 		/// <summary>
@@ -617,9 +617,9 @@ namespace CloudStorage {
 				// request is made.
 				if (simpleUploadLimit == -1 && dataSize > 5368709120L) {
 					TextBuffer message = new TextBuffer ();
-					message.I ("When performing a direct upload,  upload data size cannot be greater than ");
-					message.W (5L);
-					message.v (" GB.");
+					message.Set ("When performing a direct upload,  upload data size cannot be greater than ");
+					message.Append (5L);
+					message.Append (" GB.");
 					throw new ServiceException (202, message.M ());
 				}
 
@@ -702,12 +702,12 @@ namespace CloudStorage {
 		public void DeleteBlob (string blob, int deleteAction) {
 			CheckContainer ();
 			this.Z (blob, "Blob must be specified when calling this method.", true);
-			if (this.snapshot.T () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
+			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.M (), blob, url);
 			JY ("x-ms-lease-id", leaseId.M ());
 			JY ("If-Match", ifMatch.M ());
-			if (this.snapshot.T () > 0) {
+			if (this.snapshot.Length () > 0) {
 				Jm ("snapshot", this.snapshot.M ());
 			} else if (! (deleteAction < 1)) {
 				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
@@ -757,7 +757,7 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.Z (blob, "Blob must be specified when calling this method.", true);
 			JY ("If-Match", ifMatch.M ());
-			if (this.snapshot.T () == 0) {
+			if (this.snapshot.Length () == 0) {
 				JY ("x-ms-lease-id", leaseId.M ());
 			}
 			BlobItem item = new BlobItem ();
@@ -827,7 +827,7 @@ namespace CloudStorage {
 				JB (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
 
-			rdf.n ();
+			rdf.Clear ();
 			try {
 				TextBuffer resource = new TextBuffer ();
 				Jm ("sv", apiVersion.M ());
@@ -835,7 +835,7 @@ namespace CloudStorage {
 				JV ("st", startTime);
 				JV ("se", expiryTime);
 				if (((StringUtil) this).I (blob) > 0) {
-					if (this.snapshot.T () > 0) {
+					if (this.snapshot.Length () > 0) {
 						Jm ("snapshot", this.snapshot.M ());
 						Jm ("sr", "bs");
 					} else {
@@ -845,10 +845,10 @@ namespace CloudStorage {
 					Jm ("sr", "c");
 				}
 
-				resource.I (container.M ());
+				resource.Set (container.M ());
 				if (((StringUtil) this).I (blob) > 0) {
-					resource.K ('/');
-					resource.v (blob);
+					resource.Append ('/');
+					resource.Append (blob);
 				}
 
 				// With true, custom parameters whose name already exists are skipped, so sv, sp,
@@ -879,7 +879,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void LeaseBlob (string blob, int leaseAction, string newLeaseId, int duration) {
 			if (leaseAction < 0 || leaseAction > 4) throw new ServiceException (202, "LeaseAction must be 0, 1, 2, 3, or 4.");
-			if (leaseAction >= 1 && leaseAction <= 3 && leaseId.T () == 0) throw new ServiceException (202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");
+			if (leaseAction >= 1 && leaseAction <= 3 && leaseId.Length () == 0) throw new ServiceException (202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");
 			if (leaseAction == 2 && ((StringUtil) this).I (newLeaseId) == 0) throw new ServiceException (202, "When LeaseAction is 2, NewLeaseId must be specified.");
 			if (leaseAction == 0 && duration != - 1 && (duration < 15 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");
 			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
@@ -914,11 +914,11 @@ namespace CloudStorage {
 			// After the call, LeaseId tracks the lease. Acquire and renew take the Id from the
 			// response, change takes newLeaseId, release clears it, and break leaves it unchanged.
 			if (! (leaseAction > 1)) {
-				leaseId.I (eO ("x-ms-lease-id"));
+				leaseId.Set (eO ("x-ms-lease-id"));
 			} else if (leaseAction == 2) {
-				leaseId.I (newLeaseId);
+				leaseId.Set (newLeaseId);
 			} else if (leaseAction == 3) {
-				leaseId.n ();
+				leaseId.Clear ();
 			}
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
@@ -958,15 +958,15 @@ namespace CloudStorage {
 			this.T (include, ",", rdf);
 			JV ("include", rdf.M ());
 			a (url.M (), 1, "");
-			if (! base.m || blobMarker.T () == 0) {
+			if (! base.m || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
 			// The prefix list gathers across pages only when StorePrefixList is set and a marker
 			// is present. Otherwise it restarts on every call.
-			if (! storePrefixList || blobMarker.T () == 0) this.prefixList.I ();
+			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.I ();
 			ParseBlobList ();
 			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
-				blobMarker.n ();
+				blobMarker.Clear ();
 			}
 		}
 
@@ -976,12 +976,12 @@ namespace CloudStorage {
 		public void PutBlockList (string blockBlob, int blockListType) {
 			CheckContainer ();
 			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
-			if (this.snapshot.T () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
+			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.M (), blockBlob, url);
 			Jm ("comp", "blocklist");
 			JY ("x-ms-lease-id", leaseId.M ());
-			if (this.snapshot.T () > 0) {
+			if (this.snapshot.Length () > 0) {
 				Jm ("snapshot", this.snapshot.M ());
 			} else {
 				BlockListTypeToString (blockListType, true, rdf);
@@ -1002,13 +1002,13 @@ namespace CloudStorage {
 			e (listWithMetadata, "include", "metadata");
 			a (url.M (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
-			if (! base.m || containerMarker.T () == 0) {
+			if (! base.m || containerMarker.Length () == 0) {
 				containers.Clear ();
 			}
 
 			ParseContainerList ();
 			if (! x ("/EnumerationResults/NextMarker", containerMarker)) {
-				containerMarker.n ();
+				containerMarker.Clear ();
 			}
 
 		}
@@ -1023,9 +1023,9 @@ namespace CloudStorage {
 			JV ("prevsnapshot", previousSnapshot.M ());
 			JY ("x-ms-lease-id", leaseId.M ());
 			JY ("If-Match", ifMatch.M ());
-			if (R.T () > 0) {
-				rdf.I ("bytes=");
-				rdf.v (R.M ());
+			if (R.Length () > 0) {
+				rdf.Set ("bytes=");
+				rdf.Append (R.M ());
 				JY ("x-ms-range", rdf.M ());
 			}
 
@@ -1065,7 +1065,7 @@ namespace CloudStorage {
 				// The caller's extra headers are set aside for the probe request and put back
 				// afterwards. This way the probe does not send them, and they do not leak into it.
 				savedHeaders.eG (this.otherHeaders);
-				this.otherHeaders.n ();
+				this.otherHeaders.Clear ();
 				// Any failure of the probe is swallowed, for example when the blob does not exist
 				// yet. In that case item stays empty and the commit uses only the caller's values.
 				try {
@@ -1101,7 +1101,7 @@ namespace CloudStorage {
 				// The stored content headers are copied only when the caller supplied no
 				// x-ms-blob- header of their own. If the caller set any of them, the caller's
 				// values win and none are carried over.
-				if (! this.otherHeaders.et ("x-ms-blob-")) {
+				if (! this.otherHeaders.Contains ("x-ms-blob-")) {
 					JY ("x-ms-blob-cache-control", item.M ());
 					JY ("x-ms-blob-content-disposition", item.S ());
 					JY ("x-ms-blob-content-encoding", item.K ());
@@ -1149,7 +1149,7 @@ namespace CloudStorage {
 			Jm ("comp", "page");
 			this.q ("x-ms-page-write", "update");
 			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
-			rdf.K ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
+			rdf.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
 			this.q ("x-ms-range", rdf.M ());
 			JY ("x-ms-lease-id", leaseId.M ());
 			JY ("If-Match", ifMatch.M ());
@@ -1162,7 +1162,7 @@ namespace CloudStorage {
 		/// property to be set.
 		/// </summary>
 		public void SendRequest (string httpMethod, string blob, string body) {
-			if (container.T () == 0 && ((StringUtil) this).I (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
+			if (container.Length () == 0 && ((StringUtil) this).I (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
 			int method = Y (httpMethod, 1);
 			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer ();
@@ -1238,9 +1238,9 @@ namespace CloudStorage {
 			BlobItem item = this.FindBlob (blob);
 			if (item == null) {
 				TextBuffer message = new TextBuffer ();
-				message.I ("Could not find an item in the Blob");
-				message.v ("s collection property");
-				message.v (" with the specified blob name.");
+				message.Set ("Could not find an item in the Blob");
+				message.Append ("s collection property");
+				message.Append (" with the specified blob name.");
 				throw new ServiceException (604, message.M ());
 			}
 
@@ -1311,10 +1311,10 @@ namespace CloudStorage {
 			TextBuffer headerName = new TextBuffer ();
 			for (int i = 0; i < entries.Count; i ++) {
 				MetadataEntry2 entry = (MetadataEntry2) entries [i];
-				headerName.I (entry.v ());
-				if (! headerName.eL ("x-ms-meta-")) {
-					headerName.I ("x-ms-meta-");
-					headerName.v (entry.v ());
+				headerName.Set (entry.v ());
+				if (! headerName.StartsWith ("x-ms-meta-")) {
+					headerName.Set ("x-ms-meta-");
+					headerName.Append (entry.v ());
 				}
 
 				this.q (headerName.M (), entry.e ());
@@ -1322,16 +1322,16 @@ namespace CloudStorage {
 		}
 
 		private void BuildUrl (string containerName, string blob, TextBuffer url) {
-			if (account.T () == 0) throw new ServiceException (603, "Account must be set.");
-			url.I (useHttps ? "https://" : "http://");
-			url.v (account.M ());
-			url.v (".blob");
-			url.v (endpoint.M ());
-			url.K ('/');
+			if (account.Length () == 0) throw new ServiceException (603, "Account must be set.");
+			url.Set (useHttps ? "https://" : "http://");
+			url.Append (account.M ());
+			url.Append (".blob");
+			url.Append (endpoint.M ());
+			url.Append ('/');
 			if (((StringUtil) this).I (containerName) > 0) {
-				url.v (containerName);
+				url.Append (containerName);
 				if (((StringUtil) this).I (blob) > 0) {
-					url.K ('/');
+					url.Append ('/');
 					AuthSigner.n (blob, url);
 				}
 			}
@@ -1383,7 +1383,7 @@ namespace CloudStorage {
 		/// is parsed with inputFormat and reformatted.
 		/// </summary>
 		private string FormatDate (string value, string inputFormat, TextBuffer outputFormat) {
-			if (outputFormat.T () == 0 || value.Length == 0) return value;
+			if (outputFormat.Length () == 0 || value.Length == 0) return value;
 			else {
 				DateValue date = new DateValue (value, inputFormat);
 				return date.Format (outputFormat.M ());
@@ -1409,13 +1409,13 @@ namespace CloudStorage {
 		private void BlobTypeToString (int blobType, TextBuffer result) {
 			switch (blobType) {
 			case 2:
-				result.I ("AppendBlob");
+				result.Set ("AppendBlob");
 				break;
 			case 1:
-				result.I ("PageBlob");
+				result.Set ("PageBlob");
 				break;
 			default:
-				result.I ("BlockBlob");
+				result.Set ("BlockBlob");
 				break;
 			}
 
@@ -1424,13 +1424,13 @@ namespace CloudStorage {
 		private void BlockListTypeToString (int blockListType, bool forQuery, TextBuffer result) {
 			switch (blockListType) {
 			case 2:
-				result.I (forQuery ? "all" : "Latest");
+				result.Set (forQuery ? "all" : "Latest");
 				break;
 			case 1:
-				result.I (forQuery ? "uncommitted" : "Uncommitted");
+				result.Set (forQuery ? "uncommitted" : "Uncommitted");
 				break;
 			default:
-				result.I (forQuery ? "committed" : "Committed");
+				result.Set (forQuery ? "committed" : "Committed");
 				break;
 			}
 
@@ -1439,19 +1439,19 @@ namespace CloudStorage {
 		private void LeaseActionToString (int leaseAction, TextBuffer result) {
 			switch (leaseAction) {
 			case 4:
-				result.I ("break");
+				result.Set ("break");
 				break;
 			case 3:
-				result.I ("release");
+				result.Set ("release");
 				break;
 			case 2:
-				result.I ("change");
+				result.Set ("change");
 				break;
 			case 1:
-				result.I ("renew");
+				result.Set ("renew");
 				break;
 			default:
-				result.I ("acquire");
+				result.Set ("acquire");
 				break;
 			}
 
@@ -1474,16 +1474,16 @@ namespace CloudStorage {
 		private void SequenceNumActionToString (int action, TextBuffer result) {
 			switch (action) {
 			case 3:
-				result.I ("max");
+				result.Set ("max");
 				break;
 			case 2:
-				result.I ("update");
+				result.Set ("update");
 				break;
 			case 1:
-				result.I ("increment");
+				result.Set ("increment");
 				break;
 			default:
-				result.n ();
+				result.Clear ();
 				break;
 			}
 
@@ -1559,7 +1559,7 @@ namespace CloudStorage {
 			for (int i = 1; ! (i > count); i ++) {
 				D ("/EnumerationResults/Blobs", i);
 				if (((StringUtil) this).v ("Blob", a ()) == 0) {
-					path.I (base.I ());
+					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
 					item.T (containerName.M ());
 					if (K (path.M (), "/Properties/AccessTier")) {
@@ -1663,7 +1663,7 @@ namespace CloudStorage {
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
 					if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
-						path.I (base.I ());
+						path.Set (base.I ());
 						int metadataCount = base.M ();
 						for (int j = 1; ! (j > metadataCount); j ++) {
 							D (path.M (), j);
@@ -1704,7 +1704,7 @@ namespace CloudStorage {
 					BlockEntry block = new BlockEntry ();
 					e (path, i, "/Name");
 					if (this.encodeBlockIds) {
-						rdf.I (this.S ());
+						rdf.Set (this.S ());
 						rdf.a ();
 						block.p (rdf.M ());
 					} else {
@@ -1743,7 +1743,7 @@ namespace CloudStorage {
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
 				D ("/EnumerationResults/Containers", i);
-				path.I (base.I ());
+				path.Set (base.I ());
 				ContainerItem item = new ContainerItem ();
 				if (K (path.M (), "/Properties/Etag")) {
 					item.x (this.S ());
@@ -1784,7 +1784,7 @@ namespace CloudStorage {
 				containers.Add ((object) item);
 				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
 				if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
-					path.I (base.I ());
+					path.Set (base.I ());
 					int metadataCount = base.M ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
 						D (path.M (), j);
@@ -1801,10 +1801,10 @@ namespace CloudStorage {
 		}
 
 		private void ReadCopyHeaders () {
-			this.copyId.I (eO ("x-ms-copy-id"));
-			copyProgress.I (eO ("x-ms-copy-progress"));
-			this.copyStatus.I (eO ("x-ms-copy-status"));
-			copyStatusDesc.I (eO ("x-ms-copy-status-description"));
+			this.copyId.Set (eO ("x-ms-copy-id"));
+			copyProgress.Set (eO ("x-ms-copy-progress"));
+			this.copyStatus.Set (eO ("x-ms-copy-status"));
+			copyStatusDesc.Set (eO ("x-ms-copy-status-description"));
 		}
 
 		/// <summary>
@@ -1816,8 +1816,8 @@ namespace CloudStorage {
 			ObjectList headers = ts ();
 			for (int i = 0; i < headers.Count; i ++) {
 				ResponseHeader header = (ResponseHeader) headers [i];
-				headerName.I (header.b ());
-				if (headerName.eL ("x-ms-meta-")) {
+				headerName.Set (header.b ());
+				if (headerName.StartsWith ("x-ms-meta-")) {
 					headerName.C (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
@@ -1855,11 +1855,11 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.M (), blob, url);
 			Jm ("comp", "block");
-			encodedId.n ();
+			encodedId.Clear ();
 			if (this.encodeBlockIds) {
 				encodedId.jI (blockId, ((StringUtil) this).I (blockId));
 			} else {
-				encodedId.I (blockId);
+				encodedId.Set (blockId);
 			}
 
 			Jm ("blockid", encodedId.M ());
@@ -1940,7 +1940,7 @@ namespace CloudStorage {
 						dataSize = el (tempFile.M ());
 					}
 
-					uploadBlobName.I (blob);
+					uploadBlobName.Set (blob);
 					this.q (dataSize, blobData, tempFile.M ());
 				}
 
@@ -1957,14 +1957,14 @@ namespace CloudStorage {
 				// flag, the upload name and the temp file. The request state is reset too.
 				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
 				base.N = false;
-				uploadBlobName.n ();
+				uploadBlobName.Clear ();
 				if (tempFileCreated) eM (tempFile.M ());
 				ResetRequest ();
 			}
 		}
 
 		private void CheckContainer () {
-			if (container.T () == 0) throw new ServiceException (604, "The Container property must be set before calling this method.");
+			if (container.Length () == 0) throw new ServiceException (604, "The Container property must be set before calling this method.");
 		}
 
 		/// <summary>
@@ -2009,20 +2009,20 @@ namespace CloudStorage {
 		private void AppendSharedAccessSignature (TextBuffer url) {
 			if (((StringUtil) this).I (GetSharedAccessSignature ()) > 0) {
 				TextBuffer signature = new TextBuffer ();
-				signature.I (GetSharedAccessSignature ());
-				int index = signature.eR ('?');
+				signature.Set (GetSharedAccessSignature ());
+				int index = signature.IndexOf ('?');
 				if (index > - 1) {
 					signature.C (index + 1);
 				}
 
-				index = url.eR ('?');
+				index = url.IndexOf ('?');
 				if (index == - 1) {
-					url.v ("?" );
+					url.Append ("?" );
 				} else {
-					url.v ("&" );
+					url.Append ("&" );
 				}
 
-				url.v (signature.M ());
+				url.Append (signature.M ());
 			}
 
 		}
@@ -2033,24 +2033,24 @@ namespace CloudStorage {
 		/// an empty name is dropped.
 		/// </summary>
 		private void BuildRequestUrl (string url, TextBuffer result) {
-			result.I (url);
-			result.p ();
-			int queryStart = result.eR ('?');
+			result.Set (url);
+			result.Trim ();
+			int queryStart = result.IndexOf ('?');
 			if (queryStart > - 1) {
 				StringList pairs = new StringList ();
-				J (result.ef (queryStart + 1), "&", pairs);
-				result.T (0, queryStart);
+				J (result.SubstringFrom (queryStart + 1), "&", pairs);
+				result.KeepRange (0, queryStart);
 				TextBuffer name = new TextBuffer ();
 				TextBuffer value = new TextBuffer ();
 				for (int i = 0; i < pairs.x (); i ++) {
-					name.I (pairs.H (i));
-					int separator = name.eR ('=');
-					if (separator < 0 || ! (separator < name.T () - 1)) {
-						value.n ();
+					name.Set (pairs.H (i));
+					int separator = name.IndexOf ('=');
+					if (separator < 0 || ! (separator < name.Length () - 1)) {
+						value.Clear ();
 					} else if (separator > 0) {
-						value.I (name.ef (separator + 1));
-						value.W ();
-						name.T (0, separator);
+						value.Set (name.SubstringFrom (separator + 1));
+						value.UrlDecode ();
+						name.KeepRange (0, separator);
 					} else continue;
 
 					Jm (name.M (), value.M ());
@@ -2062,10 +2062,10 @@ namespace CloudStorage {
 			// first.
 			for (int i = 0; i < rda.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) rda [i];
-				result.K (i > 0 ? '&' : '?');
-				result.eK (parameter.b ());
-				result.K ('=');
-				result.eK (parameter.n ());
+				result.Append (i > 0 ? '&' : '?');
+				result.AppendUrlEncoded (parameter.b ());
+				result.Append ('=');
+				result.AppendUrlEncoded (parameter.n ());
 			}
 
 		}
@@ -2083,17 +2083,17 @@ namespace CloudStorage {
 			parser.C (this.otherHeaders.M (), "\r\n");
 			parser.C (true);
 			while (parser.q ()) {
-				line.I (parser.p ());
-				int colon = line.eR (':');
+				line.Set (parser.p ());
+				int colon = line.IndexOf (':');
 				if (! (colon < 0)) {
 					header = new HeaderEntry2 ();
 					header.p (line.M (), colon);
-					line.ep (colon + 1);
-					line.l ();
+					line.RemoveStart (colon + 1);
+					line.Trim ();
 					header.Ps (line.M ());
 					rcz.Add ((object) header);
 				} else if (header != null) {
-					line.l ();
+					line.Trim ();
 					header.PP (" " );
 					header.PP (line.M ());
 				}
@@ -2107,7 +2107,7 @@ namespace CloudStorage {
 		/// a key signature built from Account and AccessKey.
 		/// </summary>
 		private void SetAuthorizationHeader (int method, string url) {
-			if (authorization.T () == 0) {
+			if (authorization.Length () == 0) {
 				if (((StringUtil) this).I (oauth.GetAccessToken ()) > 0) {
 					base.Nj (oauth.GetAccessToken ());
 				} else {
@@ -2130,10 +2130,10 @@ namespace CloudStorage {
 			NameValuePair header = null;
 			for (int i = 0; i < rcz.Count; i ++) {
 				header = (NameValuePair) rcz [i];
-				headers.v (header.b ());
-				headers.v (": ");
-				headers.v (header.n ());
-				headers.v ("\r\n");
+				headers.Append (header.b ());
+				headers.Append (": ");
+				headers.Append (header.n ());
+				headers.Append ("\r\n");
 			}
 
 			base.SetOtherHeaders (headers.M ());
@@ -2149,7 +2149,7 @@ namespace CloudStorage {
 			// A negative length means "send the whole array". This lets callers pass -1 instead of
 			// computing data.Length themselves.
 			if (length < 0) length = data.Length;
-			if (oauth.HasAccessToken () && oauth.IsAutomaticRefresh () && authorization.T () == 0 && accessKey.T () == 0) {
+			if (oauth.HasAccessToken () && oauth.IsAutomaticRefresh () && authorization.Length () == 0 && accessKey.Length () == 0) {
 				oauth.FetchAccessToken (false);
 				base.Nj (oauth.GetAccessToken ());
 			}
@@ -2203,14 +2203,14 @@ namespace CloudStorage {
 			if (! (((StringUtil) this).I (errorCode) > 0)) return;
 			TextBuffer message = new TextBuffer ();
 			try {
-				message.K ("Server Error [%s]: ", new object[] {
+				message.Format ("Server Error [%s]: ", new object[] {
 					errorCode});
-				message.v (eu (iz ()));
+				message.Append (eu (iz ()));
 			} catch (Exception) {
 			}
 
-			if (message.T () > 0) {
-				if (message.et ("AuthenticationFailed")) {
+			if (message.Length () > 0) {
+				if (message.Contains ("AuthenticationFailed")) {
 					throw new ServiceException (603, message.M ());
 				} else {
 					throw new ServiceException (600, message.M ());
@@ -2231,36 +2231,36 @@ namespace CloudStorage {
 				base.f.b (response.M ());
 				base.f.S ();
 				base.b ("/Error/Code");
-				message.K ("Server Error [%s]", new object[] {
+				message.Format ("Server Error [%s]", new object[] {
 					this.S ()});
 				if (base.H ("/Error/Message")) {
-					message.v (": ");
-					message.v (this.S ());
+					message.Append (": ");
+					message.Append (this.S ());
 				}
 
 				if (base.H ("/Error/Reason")) {
-					message.v (" (Reason: ");
-					message.v (this.S ());
-					message.K (')');
+					message.Append (" (Reason: ");
+					message.Append (this.S ());
+					message.Append (')');
 				}
 
 				if (base.H ("/Error/HeaderName")) {
-					message.v (" (HeaderName: ");
-					message.v (this.S ());
-					message.K (')');
+					message.Append (" (HeaderName: ");
+					message.Append (this.S ());
+					message.Append (')');
 				}
 
 				if (base.H ("/Error/QueryParameterName")) {
-					message.v (" (QueryParameterName: ");
-					message.v (this.S ());
-					message.K (')');
+					message.Append (" (QueryParameterName: ");
+					message.Append (this.S ());
+					message.Append (')');
 				}
 
 			} catch (Exception) {
-				message.J (response.S ());
+				message.Append (response.GetText ());
 			}
 
-			if (message.et ("AuthenticationFailed")) {
+			if (message.Contains ("AuthenticationFailed")) {
 				throw new ServiceException (603, message.M ());
 			} else {
 				throw new ServiceException (600, message.M ());

@@ -32,32 +32,32 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
 
     accountInfo.C();
-    apiUrl.n();
-    this.keyPagingToken.n();
+    apiUrl.Clear();
+    this.keyPagingToken.Clear();
     appKeys.Clear();
-    this.applicationKey.n();
-    this.applicationKeyId.n();
-    authToken.n();
-    this.partUploadAuthToken.n();
-    this.largeFileId.n();
-    partUploadUrl.n();
+    this.applicationKey.Clear();
+    this.applicationKeyId.Clear();
+    authToken.Clear();
+    this.partUploadAuthToken.Clear();
+    this.largeFileId.Clear();
+    partUploadUrl.Clear();
     this.buckets.Clear();
-    clientModifiedTime.n();
-    contentType.n();
-    delimiter.n();
-    downloadAuthToken.n();
-    downloadUrl.n();
+    clientModifiedTime.Clear();
+    contentType.Clear();
+    delimiter.Clear();
+    downloadAuthToken.Clear();
+    downloadUrl.Clear();
     requestBody.q();
-    this.fileListToken.n();
+    this.fileListToken.Clear();
     files.Clear();
-    this.ifRevision.n();
+    this.ifRevision.Clear();
     metadata.Clear();
-    partPagingToken.n();
+    partPagingToken.Clear();
     parts.Clear();
-    namePrefix.n();
+    namePrefix.Clear();
     extraParams.Clear();
-    responseHeaders.n();
-    fileVersionToken.n();
+    responseHeaders.Clear();
+    fileVersionToken.Clear();
   }
 
 //Public Functions and Properties...
@@ -73,7 +73,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetKeyPagingToken(string value) 
   {
-    this.keyPagingToken.I(value);
+    this.keyPagingToken.Set(value);
   }
 
 
@@ -91,8 +91,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     // A change is flagged only when an earlier value was present and differs. The next
     // authorization then re-derives FragmentSize and SimpleUploadLimit from the new account.
-    if (this.applicationKey.T() > 0 && !this.applicationKey.Z(value)) credentialsChanged = true;
-    this.applicationKey.I(value);
+    if (this.applicationKey.Length() > 0 && !this.applicationKey.EqualsIgnoreCase(value)) credentialsChanged = true;
+    this.applicationKey.Set(value);
   }
 
 
@@ -102,8 +102,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetApplicationKeyId(string value) 
   {
-    if (this.applicationKeyId.T() > 0 && !this.applicationKeyId.Z(value)) credentialsChanged = true;
-    this.applicationKeyId.I(value);
+    if (this.applicationKeyId.Length() > 0 && !this.applicationKeyId.EqualsIgnoreCase(value)) credentialsChanged = true;
+    this.applicationKeyId.Set(value);
   }
 
 
@@ -119,7 +119,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetContentType(string value) 
   {
-    contentType.I(value);
+    contentType.Set(value);
   }
 
 
@@ -129,7 +129,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void WriteNull(string value) 
   {
-    delimiter.I(value);
+    delimiter.Set(value);
   }
 
 
@@ -149,7 +149,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetFileListToken(string value) 
   {
-    this.fileListToken.I(value);
+    this.fileListToken.Set(value);
   }
 
 
@@ -219,7 +219,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetResponseHeaders(string value) 
   {
-    responseHeaders.I(value);
+    responseHeaders.Set(value);
   }
 
 
@@ -229,7 +229,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetPartPagingToken(string value) 
   {
-    partPagingToken.I(value);
+    partPagingToken.Set(value);
   }
 
 
@@ -245,7 +245,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetNamePrefix(string value) 
   {
-    namePrefix.I(value);
+    namePrefix.Set(value);
   }
 
 
@@ -261,7 +261,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetRangeText(string value) 
   {
-    base.R.I(value);
+    base.R.Set(value);
   }
 
 
@@ -273,17 +273,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   /// </summary>
   public string GetResumableUploadState() 
   {
-    if (nextPartNumber <= 0 || this.largeFileId.T() == 0) return "";
+    if (nextPartNumber <= 0 || this.largeFileId.Length() == 0) return "";
     rdf.eG(this.largeFileId);
-    rdf.v("<#[|]#>");
-    rdf.Y(nextPartNumber);
+    rdf.Append("<#[|]#>");
+    rdf.Append(nextPartNumber);
     // The URL and token are written only as a pair, so the setter sees either 2 or 4 fields.
-    if (partUploadUrl.T()  > 0 && this.partUploadAuthToken.T() > 0)
+    if (partUploadUrl.Length()  > 0 && this.partUploadAuthToken.Length() > 0)
     {
-      rdf.v("<#[|]#>");
-      rdf.v(partUploadUrl.M());
-      rdf.v("<#[|]#>");
-      rdf.v(this.partUploadAuthToken.M());
+      rdf.Append("<#[|]#>");
+      rdf.Append(partUploadUrl.M());
+      rdf.Append("<#[|]#>");
+      rdf.Append(this.partUploadAuthToken.M());
     }
     return rdf.M();
   }
@@ -294,7 +294,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // Other resumable upload states are not yet supported; therefore, 2 or 4 elements are
     // expected here.
     if (stateParts.x() != 2 && !(stateParts.x() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
-    this.largeFileId.I(stateParts.H(0));
+    this.largeFileId.Set(stateParts.H(0));
     nextPartNumber = stateParts.n(1);
     // A part number of zero or less is rejected, because UploadLargeFile treats a stored
     // largeFileId as a resume and continues from nextPartNumber.
@@ -304,8 +304,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // new pair if either is missing.
     if (stateParts.x() == 4)
     {
-      partUploadUrl.I(stateParts.H(2));
-      this.partUploadAuthToken.I(stateParts.H(3));
+      partUploadUrl.Set(stateParts.H(2));
+      this.partUploadAuthToken.Set(stateParts.H(3));
     }
   }
 
@@ -328,7 +328,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   }
   public void SetFileVersionToken(string value) 
   {
-    fileVersionToken.I(value);
+    fileVersionToken.Set(value);
   }
 
 
@@ -355,7 +355,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("ClientModifiedTime") && !property.p())
     {
-      clientModifiedTime.I(property.e());
+      clientModifiedTime.Set(property.e());
     }
     else if (property.l("DownloadAuthToken") && property.p())
     {
@@ -363,7 +363,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("DownloadAuthToken") && !property.p())
     {
-      downloadAuthToken.I(property.e());
+      downloadAuthToken.Set(property.e());
     }
     else if (property.l("DownloadURL") && property.p())
     {
@@ -371,7 +371,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("DownloadURL") && !property.p())
     {
-      downloadUrl.I(property.e());
+      downloadUrl.Set(property.e());
     }
     else if (property.l("FragmentSize") && property.p())
     {
@@ -387,7 +387,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("IfRevision") && !property.p())
     {
-      this.ifRevision.I(property.e());
+      this.ifRevision.Set(property.e());
     }
     else if (property.l("ListWithMetadata") && property.p())
     {
@@ -513,14 +513,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.mR();
 
       ObjectList partList = new ObjectList();
-      rdf.n();
+      rdf.Clear();
       // All parts are collected in pages of 1000, the maximum for a page, because
       // b2_finish_large_file needs every part's SHA1 in a single call. rdf starts empty and
       // carries the next part number between pages.
       do 
       {
         ListPartsPage(multipartFileId, 1000, false, partList, rdf);
-      } while (rdf.T() > 0);
+      } while (rdf.Length() > 0);
 
       TextBuffer url = new TextBuffer();
       BuildApiUrl("b2_finish_large_file", url);
@@ -567,11 +567,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // REPLACE is sent only when copying metadata is enabled and there is something to send: a
     // content type, a modified time, or at least one entry. Otherwise the source's metadata is
     // copied.
-    if (sendMetadataOnCopy && (!(contentType.T() <= 0 && clientModifiedTime.T() <= 0) || metadata.Count > 0)) 
+    if (sendMetadataOnCopy && (!(contentType.Length() <= 0 && clientModifiedTime.Length() <= 0) || metadata.Count > 0)) 
     {
       this.WriteRaw("metadataDirective", "REPLACE");
       // "b2/x-auto" asks the service to choose the content type when none is set.
-      this.WriteRaw("contentType", contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+      this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
       this.WriteFileInfo("fileInfo", false);
     }
     else 
@@ -635,12 +635,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     a(url.M(), 2, HeaderWriter.I());
 
     this.SetPath("/json/applicationKeyId");
-    rdf.I(base.NodeText());
+    rdf.Set(base.NodeText());
     // The new key id and the secret key are returned together as "id\nkey". Callers split the
     // result on the newline.
-    rdf.K('\n');
+    rdf.Append('\n');
     this.SetPath("/json/applicationKey");
-    rdf.v(base.NodeText());
+    rdf.Append(base.NodeText());
     return rdf.M();
   }
 
@@ -760,38 +760,38 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void DownloadFileByName(string bucketName, string fileName) 
   {
-    if (authToken.T() == 0) 
+    if (authToken.Length() == 0) 
     {
       // Without a main token, a download can use a caller-supplied download token and URL. A token
       // without a URL is rejected. A URL without a token signs in, which requires the key id or
       // key to be set. With neither set, the client signs in for both.
-      if (downloadAuthToken.T() > 0 && downloadUrl.T() == 0) throw new ServiceException(202, "The DownloadURL config must be set if the DownloadAuthToken config is set.");
-      if (downloadAuthToken.T() == 0 && downloadUrl.T() > 0)
+      if (downloadAuthToken.Length() > 0 && downloadUrl.Length() == 0) throw new ServiceException(202, "The DownloadURL config must be set if the DownloadAuthToken config is set.");
+      if (downloadAuthToken.Length() == 0 && downloadUrl.Length() > 0)
       {
-        if (this.applicationKeyId.T() == 0 && this.applicationKey.T() == 0) throw new ServiceException(202, "The DownloadAuthToken config must be set if the DownloadURL config is set.");
+        if (this.applicationKeyId.Length() == 0 && this.applicationKey.Length() == 0) throw new ServiceException(202, "The DownloadAuthToken config must be set if the DownloadURL config is set.");
         this.Authorize2();
       }
-      if (downloadAuthToken.T() == 0 && downloadUrl.T() == 0)
+      if (downloadAuthToken.Length() == 0 && downloadUrl.Length() == 0)
       {
         this.Authorize2();
       }
     }
-    else if (downloadUrl.T() == 0) throw new ServiceException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
+    else if (downloadUrl.Length() == 0) throw new ServiceException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
 
     this.Z(bucketName, "BucketName must be specified when calling this method.", true);
     this.Z(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
-    url.I(downloadUrl.M());
-    url.v("/file/");
-    url.eK(bucketName);
-    url.K('/');
-    url.eK(fileName);
+    url.Set(downloadUrl.M());
+    url.Append("/file/");
+    url.AppendUrlEncoded(bucketName);
+    url.Append('/');
+    url.AppendUrlEncoded(fileName);
     // 1 marks the download token as the one in use, so a rejected token is reported as 701 and the
     // main token is kept.
-    if (downloadAuthToken.T() > 0) authContext = 1;
+    if (downloadAuthToken.Length() > 0) authContext = 1;
     // The download token takes precedence over the main auth token.
-    DownloadFile(url.M(), downloadAuthToken.T() > 0 ? downloadAuthToken.M() : authToken.M());
+    DownloadFile(url.M(), downloadAuthToken.Length() > 0 ? downloadAuthToken.M() : authToken.M());
   }
 
 
@@ -901,7 +901,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
-    if (!base.m || this.keyPagingToken.T() == 0)
+    if (!base.m || this.keyPagingToken.Length() == 0)
     {
       appKeys.Clear();
     }
@@ -910,7 +910,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // page.
     if (!TryReadValue("/json/nextApplicationKeyId", true, this.keyPagingToken))
     {
-      this.keyPagingToken.n();
+      this.keyPagingToken.Clear();
     }
   }
 
@@ -1006,7 +1006,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     HeaderWriter.jf();
     this.WriteRaw("bucketId", bucketId);
     this.WriteRaw("fileName", fileName);
-    this.WriteRaw("contentType", contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+    this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
     this.WriteFileInfo("fileInfo", false);
     HeaderWriter.jR();
     a(url.M(), 2, HeaderWriter.I());
@@ -1038,9 +1038,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.WriteFileInfo("bucketInfo", true);
     }
     // When IfRevision is set, the update succeeds only if the bucket is still at that revision.
-    if (this.ifRevision.T() > 0) 
+    if (this.ifRevision.Length() > 0) 
     {
-      WriteLong("ifRevisionIs", this.ifRevision.D());
+      WriteLong("ifRevisionIs", this.ifRevision.ToLong());
     }
     HeaderWriter.jR();
     a(url.M(), 2, HeaderWriter.I());
@@ -1078,9 +1078,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer uploadAuthToken = new TextBuffer();
       TextBuffer encodedValue = new TextBuffer();
       GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
-      encodedValue.eK(fileName);
+      encodedValue.AppendUrlEncoded(fileName);
       this.q("X-Bz-File-Name", encodedValue.M());
-      base.er(contentType.T() > 0 ? contentType.M() : "b2/x-auto");
+      base.er(contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
 
       // Set source last modified time from client modified time.
       JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.M());
@@ -1090,12 +1090,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         entry = (FileInfoEntry)metadata[i];
 
-        rdf.I("X-Bz-Info-");
-        rdf.v(entry.g());
-        encodedValue.n();
+        rdf.Set("X-Bz-Info-");
+        rdf.Append(entry.g());
+        encodedValue.Clear();
         // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
         // is.
-        encodedValue.eK(entry.v());
+        encodedValue.AppendUrlEncoded(entry.v());
         this.q(rdf.M(), encodedValue.M());
       }
 
@@ -1143,7 +1143,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void WriteFileInfo(string fieldName, bool always) 
   {
     // Updating timestamps for local files is only accomplished via file info.
-    bool includeModifiedTime = ((StringUtil)this).v("fileInfo", fieldName) == 0 && clientModifiedTime.T() > 0;
+    bool includeModifiedTime = ((StringUtil)this).v("fileInfo", fieldName) == 0 && clientModifiedTime.Length() > 0;
 
     // A fileInfo or bucketInfo field with nothing in it is left out of the request entirely.
     if (!always && metadata.Count == 0 && !includeModifiedTime) return;
@@ -1166,19 +1166,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 //Private Methods...
   private void EnsureAuthorized() 
   {
-    if (authToken.T() == 0) this.Authorize2();
+    if (authToken.Length() == 0) this.Authorize2();
   }
 
 
   private void BuildApiUrl(string operation, TextBuffer url) 
   {
-    url.I(apiUrl.M());
-    url.v("/b2api/");
+    url.Set(apiUrl.M());
+    url.Append("/b2api/");
     // The API version here must match the "v2" used in the authorize URL and returned for
     // APIVersion.
-    url.v("v2"); // b2_api_version
-    url.K('/');
-    url.v(operation); // backblaze_operation
+    url.Append("v2"); // b2_api_version
+    url.Append('/');
+    url.Append(operation); // backblaze_operation
   }
 
 
@@ -1204,11 +1204,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   protected internal bool CanAccessFile(string bucketName, string fileName) 
   {
     TextBuffer url = new TextBuffer();
-    url.I(downloadUrl.M());
-    url.v("/file/");
-    url.eK(bucketName);
-    url.K('/');
-    url.eK(fileName);
+    url.Set(downloadUrl.M());
+    url.Append("/file/");
+    url.AppendUrlEncoded(bucketName);
+    url.Append('/');
+    url.AppendUrlEncoded(fileName);
     try 
     {
       a(url.M(), 3, "");
@@ -1243,13 +1243,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // A list call continues from a stored token only if it is the same kind of list as the
     // previous call. Mode 2 uses fileVersionToken; modes 0 and 1 use fileListToken. Switching mode
     // starts from the beginning.
-    bool continuing = lastListMode == mode && (!(mode != 2 || fileVersionToken.T() <= 0) || this.fileListToken.T() > 0);
+    bool continuing = lastListMode == mode && (!(mode != 2 || fileVersionToken.Length() <= 0) || this.fileListToken.Length() > 0);
 
     // The account's allowed prefix is used as the default name prefix, but only when the caller
     // has not set one.
-    if (((StringUtil)this).I(accountInfo.x()) > 0 && namePrefix.T() == 0) 
+    if (((StringUtil)this).I(accountInfo.x()) > 0 && namePrefix.Length() == 0) 
     {
-      namePrefix.I(accountInfo.x());
+      namePrefix.Set(accountInfo.x());
     }
 
     Jm("bucketId", bucketId);
@@ -1313,7 +1313,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         if (!TryReadValue("/json/nextFileName", true, this.fileListToken)) 
         {
-          this.fileListToken.n();
+          this.fileListToken.Clear();
         }
         break;
       }
@@ -1321,7 +1321,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         if (!TryReadValue("/json/nextFileId", true, this.fileListToken)) 
         {
-          this.fileListToken.n();
+          this.fileListToken.Clear();
         }
         break;
       }
@@ -1333,13 +1333,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // token may hold a name alone.
           if (base.PathExists("/json/nextFileId") && !IsNull()) 
           {
-            fileVersionToken.v("<#[|]#>");
-            fileVersionToken.v(base.NodeText());
+            fileVersionToken.Append("<#[|]#>");
+            fileVersionToken.Append(base.NodeText());
           }
         }
         else
         {
-          fileVersionToken.n();
+          fileVersionToken.Clear();
         }
         break;
       }
@@ -1386,14 +1386,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // the *next* file name (CRITICAL).
       if (!TryReadValue("/json/nextFileName", true, startFileName)) 
       {
-        startFileName.n();
+        startFileName.Clear();
       }
       if (!TryReadValue("/json/nextFileId", true, startFileId)) 
       {
-        startFileId.n();
+        startFileId.Clear();
       }
     }
-    while (startFileName.T() > 0 || startFileId.T() > 0);
+    while (startFileName.Length() > 0 || startFileId.Length() > 0);
   }
 
 
@@ -1402,14 +1402,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_parts", url);
     Jm("fileId", fileId);
-    U(!(startPart.T() == 0), "startPartNumber", startPart.e());
+    U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
     U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
     a(url.M(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
-    if (!(!fireEvents || base.m) || startPart.T() == 0)
+    if (!(!fireEvents || base.m) || startPart.Length() == 0)
     {
       partList.Clear();
     }
@@ -1417,7 +1417,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     if (!TryReadValue("/json/nextPartNumber", true, startPart)) 
     {
-      startPart.n();
+      startPart.Clear();
     }
   }
 
@@ -1447,7 +1447,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     if (base.PathExists("/json/authorizationToken")) 
     {
       accountInfo.PP(base.NodeText());
-      authToken.I(base.NodeText());
+      authToken.Set(base.NodeText());
     }
     if (base.PathExists("/json/allowed/capabilities")) 
     {
@@ -1492,7 +1492,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
     {
       this.AppendIndex("/json/keys", i);
-      keyPath.I(base.NodePath());
+      keyPath.Set(base.NodePath());
 
       KeyInfo key = new KeyInfo();
       if (this.PathExistsWithSuffix(keyPath.M(), "/bucketId")) 
@@ -1534,7 +1534,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
     {
       this.AppendIndex("/json/buckets", i);
-      bucketPath.I(base.NodePath());
+      bucketPath.Set(base.NodePath());
 
       BucketInfo bucket = new BucketInfo();
       if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketId")) 
@@ -1560,7 +1560,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         // bucketPath is reused for the bucketInfo node. The next iteration sets it again from the
         // bucket's own path.
-        bucketPath.I(base.NodePath());
+        bucketPath.Set(base.NodePath());
         ReadMetadata(bucketPath.M(), bucket.e(), "", storeMetadata ? metadata : null);
       }
     }
@@ -1574,7 +1574,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
     {
       this.AppendIndex("/json/files", i);
-      filePath.I(base.NodePath());
+      filePath.Set(base.NodePath());
 
       B2FileInfo file = new B2FileInfo();
       this.ParseFileEntry(filePath.M(), file);
@@ -1583,7 +1583,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
       if (listWithMetadata && this.PathExistsWithSuffix(filePath.M(), "/fileInfo") && base.ChildCount() > 0)
       {
-        filePath.I(base.NodePath());
+        filePath.Set(base.NodePath());
         ReadMetadata(filePath.M(), file.v(), file.W(), null);
       }
     }
@@ -1669,7 +1669,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
     {
       this.AppendIndex("/json/parts", i);
-      partPath.I(base.NodePath());
+      partPath.Set(base.NodePath());
 
       B2PartInfo part = new B2PartInfo();
       if (this.PathExistsWithSuffix(partPath.M(), "/uploadTimestamp")) 
@@ -1709,9 +1709,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     a(uploadUrl.M(), 1, "");
 
     this.SetPath("/json/uploadUrl");
-    uploadUrl.I(base.NodeText());
+    uploadUrl.Set(base.NodeText());
     this.SetPath("/json/authorizationToken");
-    uploadAuthToken.I(base.NodeText());
+    uploadAuthToken.Set(base.NodeText());
   }
 
 
@@ -1726,7 +1726,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.mR();
 
       // Check for an existing resumable upload state string.
-      bool resuming = this.largeFileId.T() > 0;
+      bool resuming = this.largeFileId.Length() > 0;
 
       // Set up resumable upload if we need to; then begin or resume upload by part as
       // appropriate and upload the input bytes.
@@ -1734,7 +1734,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         // A new upload starts at part 1. A resumed upload keeps the part number from
         // SetResumableUploadState.
-        this.largeFileId.I(AppendPath(bucketId, fileName));
+        this.largeFileId.Set(AppendPath(bucketId, fileName));
         nextPartNumber = 1;
       }
       if (rct < size)
@@ -1750,7 +1750,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           size = el(sourcePath.M());
         }
         // Part URL and token are fetched only when the resume state did not supply both.
-        if (partUploadUrl.T() == 0 || this.partUploadAuthToken.T() == 0)
+        if (partUploadUrl.Length() == 0 || this.partUploadAuthToken.Length() == 0)
         {
           GetUploadUrl(this.largeFileId.M(), true, partUploadUrl, this.partUploadAuthToken);
         }
@@ -1759,14 +1759,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       FinishLargeFile(this.largeFileId.M());
 
       // Return the completed fileId and reset state.
-      rdf.I(this.largeFileId.M());
+      rdf.Set(this.largeFileId.M());
       // After finishing, the resume state is cleared so the next large upload starts a new file,
       // and GetResumableUploadState returns "".
       rct = 0L;
       nextPartNumber = 0;
-      partUploadUrl.n();
-      this.partUploadAuthToken.n();
-      this.largeFileId.n();
+      partUploadUrl.Clear();
+      this.partUploadAuthToken.Clear();
+      this.largeFileId.Clear();
       return rdf.M();
     }
     finally
@@ -1878,8 +1878,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void BuildRequestUrl(string url, TextBuffer result) 
   {
-    result.I(url);
-    result.p();
+    result.Set(url);
+    result.Trim();
 
     // Add the configured extra parameters in the order configured.
     int queryStart;
@@ -1892,31 +1892,31 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
 
     // Re-create the URL with the query string pairs taken into the parameter list.
-    queryStart = result.eR('?');
+    queryStart = result.IndexOf('?');
     if (queryStart > -1)
     {
       StringList pairs = new StringList();
-      J(result.ef(queryStart + 1), "&", pairs);
+      J(result.SubstringFrom(queryStart + 1), "&", pairs);
       // The query string is removed here and rebuilt afterward from the parameter list with each
       // name and value encoded.
-      result.T(0, queryStart);
+      result.KeepRange(0, queryStart);
 
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
       for (int i = 0; i < pairs.x(); i++)
       {
-        name.I(pairs.H(i));
-        int separator = name.eR('=');
+        name.Set(pairs.H(i));
+        int separator = name.IndexOf('=');
         // A pair with no '=' or with nothing after it gets an empty value. A pair starting with
         // '=' has no name and is dropped. Example: "a=1&b&=x" keeps a=1 and b= and drops =x.
-        if (separator < 0 || separator >= name.T() - 1)
+        if (separator < 0 || separator >= name.Length() - 1)
         {
-          value.n();
+          value.Clear();
         }
         else if (separator > 0)
         {
-          value.I(name.ef(separator + 1));
-          name.T(0, separator);
+          value.Set(name.SubstringFrom(separator + 1));
+          name.KeepRange(0, separator);
         }
         else
         {
@@ -1928,10 +1928,10 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < rda.Count; i++) 
     {
       NameValuePair pair = (NameValuePair)rda[i];
-      result.K(i > 0 ? '&' : '?');
-      result.eK(pair.b());
-      result.K('=');
-      result.eK(pair.n());
+      result.Append(i > 0 ? '&' : '?');
+      result.AppendUrlEncoded(pair.b());
+      result.Append('=');
+      result.AppendUrlEncoded(pair.n());
     }
   }
 
@@ -1946,22 +1946,22 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     parser.C(true);
     while (parser.q()) 
     {
-      line.I(parser.p());
-      int colon = line.eR(':');
+      line.Set(parser.p());
+      int colon = line.IndexOf(':');
       // A line without a colon continues the previous header and is joined to it with a space.
       // Such lines before the first header are ignored.
       if (colon >= 0) // New header.
       {
         header = new HeaderEntry2();
         header.p(line.M(), colon);
-        line.ep(colon + 1);
-        line.l();
+        line.RemoveStart(colon + 1);
+        line.Trim();
         header.Ps(line.M());
         rcz.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
-        line.l();
+        line.Trim();
         header.PP(" ");
         header.PP(line.M());
       }
@@ -1976,10 +1976,10 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < rcz.Count; i++) 
     {
       header = (NameValuePair)rcz[i];
-      headers.v(header.b());
-      headers.v(": ");
-      headers.v(header.n());
-      headers.v("\r\n");
+      headers.Append(header.b());
+      headers.Append(": ");
+      headers.Append(header.n());
+      headers.Append("\r\n");
     }
     base.SetOtherHeaders(headers.M());
   }
@@ -2049,17 +2049,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       base.ContentWriter.I(response.M());
       base.ContentWriter.jI();
       base.ContentWriter.M("/json/code");
-      message.K("Server Error [%s]", new object[]{base.NodeText()});
+      message.Format("Server Error [%s]", new object[]{base.NodeText()});
       if (base.PathExists("/json/message") && !IsNull()) 
       {
-        message.M(": %s", new object[]{base.NodeText()});
+        message.AppendFormat(": %s", new object[]{base.NodeText()});
       }
     }
     catch (System.Exception) 
     {
-      message.J(response.S());
+      message.Append(response.GetText());
     }
-    if (message.et("bad_auth_token") || message.et("expired_auth_token")) 
+    if (message.Contains("bad_auth_token") || message.Contains("expired_auth_token")) 
     {
       // authContext records which token the failed request used. 0 is the main auth token, which
       // is cleared so EnsureAuthorized signs in again on the next call. 1 is a download token
@@ -2070,7 +2070,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         case 0:
         {
-          authToken.n();
+          authToken.Clear();
           break;
         }
         case 1:
@@ -2080,8 +2080,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         }
         case 3:
         {
-          this.partUploadAuthToken.n();
-          partUploadUrl.n();
+          this.partUploadAuthToken.Clear();
+          partUploadUrl.Clear();
           code = 702;
           break;
         }
@@ -2095,11 +2095,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     // A busy service is also reported as 702, so UploadPartWithRetry fetches a new part URL and
     // resends for this case as well as for a rejected token.
-    if (message.et("service_unavailable") && message.et("busy")) 
+    if (message.Contains("service_unavailable") && message.Contains("busy")) 
     {
       throw new ServiceException(702, message.M());
     }
-    if (message.et("unauthorized") || message.et("unsupported")) 
+    if (message.Contains("unauthorized") || message.Contains("unsupported")) 
     {
       throw new ServiceException(603, message.M());
     }

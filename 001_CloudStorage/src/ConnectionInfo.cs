@@ -32,10 +32,10 @@ namespace CloudStorage
 
         public void Reset()
         {
-            this.password.n();
-            this.server.n();
-            this.database.n();
-            this.user.n();
+            this.password.Clear();
+            this.server.Clear();
+            this.database.Clear();
+            this.user.Clear();
         }
 
         public string GetPassword()
@@ -45,7 +45,7 @@ namespace CloudStorage
 
         public void SetPassword(string value)
         {
-            this.password.I(value);
+            this.password.Set(value);
         }
 
         public string GetServer()
@@ -55,7 +55,7 @@ namespace CloudStorage
 
         public void SetServer(string value)
         {
-            this.server.I(value);
+            this.server.Set(value);
         }
 
         public string GetDatabase()
@@ -65,7 +65,7 @@ namespace CloudStorage
 
         public void SetDatabase(string value)
         {
-            this.database.I(value);
+            this.database.Set(value);
         }
 
         public string GetUser()
@@ -75,7 +75,7 @@ namespace CloudStorage
 
         public void SetUser(string value)
         {
-            this.user.I(value);
+            this.user.Set(value);
         }
 
         public Object Clone()

@@ -64,39 +64,39 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     renameIfExists = false;
     er("application/json");
     this.Qy(1);
-    this.deltaToken.n();
-    conflictBehavior.n();
-    resourceId.n();
-    percentComplete.I("0.0");
-    copyStatus.n();
-    copyStatusUrl.n();
-    copyToDrive.n();
-    createLinkScope.I("anonymous");
-    driveId.n();
+    this.deltaToken.Clear();
+    conflictBehavior.Clear();
+    resourceId.Clear();
+    percentComplete.Set("0.0");
+    copyStatus.Clear();
+    copyStatusUrl.Clear();
+    copyToDrive.Clear();
+    createLinkScope.Set("anonymous");
+    driveId.Clear();
     drives.Clear();
-    itemUrl.n();
-    endpoint.I("https://graph.microsoft.com");
-    groupId.n();
+    itemUrl.Clear();
+    endpoint.Set("https://graph.microsoft.com");
+    groupId.Clear();
     rda.Clear();
-    nextLink.n();
-    relativePath.n();
-    remoteId.n();
-    remotePath.n();
+    nextLink.Clear();
+    relativePath.Clear();
+    remoteId.Clear();
+    remotePath.Clear();
     resources.Clear();
     uploadBuffer.q();
-    parentId.n();
-    resumeUrl.n();
-    searchLink.n();
-    siteId.n();
-    clientCreatedTime.n();
-    clientModifiedTime.n();
-    uploadExpDate.n();
-    this.accessToken.n();
+    parentId.Clear();
+    resumeUrl.Clear();
+    searchLink.Clear();
+    siteId.Clear();
+    clientCreatedTime.Clear();
+    clientModifiedTime.Clear();
+    uploadExpDate.Clear();
+    this.accessToken.Clear();
     oauth.ConfigureParams("https://login.microsoftonline.com/common/oauth2/v2.0/authorize", "https://login.microsoftonline.com/common/oauth2/v2.0/token", "");
   }
 
   public override void SetAccessToken(string token) {
-    this.accessToken.I(token);
+    this.accessToken.Set(token);
     base.SetAccessToken(token);
   }
 
@@ -115,7 +115,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (I(token) > 0 && I(NodeText()) > 0) {
       SetNextLink("");
     }
-    this.deltaToken.I(token);
+    this.deltaToken.Set(token);
   }
 
   public string GetResourceId() {
@@ -138,10 +138,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer scope = new TextBuffer();
     // Normalizes the scope before the check and stores the normalized form, so only "anonymous" or
     // "organization" reach the link request body.
-    scope.I(value);
-    scope.g();
-    if (! (scope.Z("anonymous") || scope.Z("organization"))) throw new ServiceException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
-    this.createLinkScope.I(scope.M());
+    scope.Set(value);
+    scope.Trim();
+    if (! (scope.EqualsIgnoreCase("anonymous") || scope.EqualsIgnoreCase("organization"))) throw new ServiceException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
+    this.createLinkScope.Set(scope.M());
   }
 
   public string ChildNodes() {
@@ -149,7 +149,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetDriveId(string value) {
-    this.driveId.I(value);
+    this.driveId.Set(value);
   }
 
   public virtual ObjectList ChildCount() {
@@ -161,7 +161,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetItemUrl(string value) {
-    this.itemUrl.I(value);
+    this.itemUrl.Set(value);
   }
 
   public string ResetHeaderWriter() {
@@ -169,12 +169,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetEndpoint(string value) {
-    this.endpoint.I(value);
-    this.endpoint.l();
-    if (this.endpoint.T() == 0) {
-      this.endpoint.I("https://graph.microsoft.com");
-    } else if (this.endpoint.ee("/")) {
-      this.endpoint.T(0, this.endpoint.T() - 1);
+    this.endpoint.Set(value);
+    this.endpoint.Trim();
+    if (this.endpoint.Length() == 0) {
+      this.endpoint.Set("https://graph.microsoft.com");
+    } else if (this.endpoint.EndsWith("/")) {
+      this.endpoint.KeepRange(0, this.endpoint.Length() - 1);
     }
   }
 
@@ -211,7 +211,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (I(link) > 0 && I(IsJsonContent()) > 0) {
       SetDeltaToken("");
     }
-    this.nextLink.I(link);
+    this.nextLink.Set(link);
   }
 
   public ObjectList ResetContentWriter() {
@@ -223,7 +223,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void PathExists(string range) {
-    base.R.I(range);
+    base.R.Set(range);
   }
 
   public string GetRemoteId() {
@@ -231,7 +231,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetRemoteId(string value) {
-    this.remoteId.I(value);
+    this.remoteId.Set(value);
   }
 
   public string GetRemotePath() {
@@ -239,7 +239,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetRemotePath(string value) {
-    this.remotePath.I(value);
+    this.remotePath.Set(value);
   }
 
   public bool IsRenameIfExists() {
@@ -263,7 +263,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetParentId(string value) {
-    this.parentId.I(value);
+    this.parentId.Set(value);
   }
 
   public virtual ObjectList GetResourceList() {
@@ -275,7 +275,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetResumeUrl(string value) {
-    this.resumeUrl.I(value);
+    this.resumeUrl.Set(value);
   }
 
   public string GetSearchLink() {
@@ -283,7 +283,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SetSearchLink(string value) {
-    this.searchLink.I(value);
+    this.searchLink.Set(value);
   }
 
   public ClientProfile GetAuthInfo() {
@@ -299,16 +299,16 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     if (setting.l("ClientCreatedTime")) {
       if (setting.p()) return this.clientCreatedTime.M();
-      this.clientCreatedTime.I(setting.e());
+      this.clientCreatedTime.Set(setting.e());
     } else if (setting.l("ClientModifiedTime")) {
       if (setting.p()) return this.clientModifiedTime.M();
-      this.clientModifiedTime.I(setting.e());
+      this.clientModifiedTime.Set(setting.e());
     } else if (setting.l("CopyStatusUrl")) {
       if (setting.p()) return this.copyStatusUrl.M();
-      this.copyStatusUrl.I(setting.e());
+      this.copyStatusUrl.Set(setting.e());
     } else if (setting.l("CopyToDrive")) {
       if (setting.p()) return this.copyToDrive.M();
-      this.copyToDrive.I(setting.e());
+      this.copyToDrive.Set(setting.e());
     } else if (setting.l("CreateLinkScope")) {
       if (setting.p()) return GetCreateLinkScope();
       SetCreateLinkScope(setting.e());
@@ -317,7 +317,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetEndpoint(setting.e());
     } else if (setting.l("GroupId")) {
       if (setting.p()) return this.groupId.M();
-      this.groupId.I(setting.e());
+      this.groupId.Set(setting.e());
     } else if (setting.l("ListDrivesScope")) {
       if (setting.p()) return GetListDrivesScope().ToString() ?? "";
       SetListDrivesScope(setting.W());
@@ -329,7 +329,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetMaxResults(setting.W());
     } else if (setting.l("RelativePath")) {
       if (setting.p()) return this.relativePath.M();
-      this.relativePath.I(setting.e());
+      this.relativePath.Set(setting.e());
     } else if (setting.l("RenameIfExists")) {
       if (setting.p()) return IsRenameIfExists() ? "True" : "False";
       SetRenameIfExists(setting.g());
@@ -347,7 +347,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
     } else if (setting.l("SiteId")) {
       if (setting.p()) return this.siteId.M();
-      this.siteId.I(setting.e());
+      this.siteId.Set(setting.e());
     } else if (setting.l("SubSites") && setting.p()) {
       {
         TextBuffer subSites = new TextBuffer();
@@ -356,7 +356,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
     } else if (setting.l("UploadExpDate")) {
       if (setting.p()) return this.uploadExpDate.M();
-      this.uploadExpDate.I(setting.e());
+      this.uploadExpDate.Set(setting.e());
     } else if (setting.l("UsersGroups") && setting.p()) {
       {
         TextBuffer groups = new TextBuffer();
@@ -365,13 +365,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
     } else if (setting.l("Range")) {
       if (setting.p()) return base.R.M();
-      base.R.I(setting.H());
+      base.R.Set(setting.H());
     } else if (setting.l("UserId")) {
       if (setting.p()) return this.userId.M();
-      this.userId.I(setting.H());
+      this.userId.Set(setting.H());
     } else if (setting.l("SpecialFolders")) {
       if (setting.p()) return this.specialFolder.M();
-      this.specialFolder.I(setting.H());
+      this.specialFolder.Set(setting.H());
     } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
       return oauth.ProcessSetting(setting);
     } else if (setting.l("LogLevel")) {
@@ -390,8 +390,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     AL(resumeUrl.M(), 6, "", false);
     // The session state is cleared only after AL returns, so a failed resume leaves ResumeURL set
     // and the caller can retry.
-    resumeUrl.n();
-    uploadExpDate.n();
+    resumeUrl.Clear();
+    uploadExpDate.Clear();
     rct = 0L;
   }
 
@@ -425,7 +425,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.U("name", folderName, 2);
     // fileSystemInfo is written only when at least one client time is set. A blank field inside it
     // is left to WriteStringField.
-    if (clientCreatedTime.T() > 0 || clientModifiedTime.T() > 0) {
+    if (clientCreatedTime.Length() > 0 || clientModifiedTime.Length() > 0) {
       HeaderWriter.K("fileSystemInfo");
       HeaderWriter.jf();
       WriteStringField("createdDateTime", clientCreatedTime.M(), 2);
@@ -503,28 +503,28 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   public void ListDrives() {
     TextBuffer url = new TextBuffer();
-    if (itemUrl.T() > 0) {
+    if (itemUrl.Length() > 0) {
       absoluteUrl = skipQueryParams = true;
-      url.I(itemUrl.M());
+      url.Set(itemUrl.M());
     } else {
       switch (listDrivesScope) {
         case 1:
-        if (groupId.T() > 0) {
-          url.I("/groups/");
-          url.eK(groupId.M());
-          url.v("/drives");
-        } else url.I("/drives");
+        if (groupId.Length() > 0) {
+          url.Set("/groups/");
+          url.AppendUrlEncoded(groupId.M());
+          url.Append("/drives");
+        } else url.Set("/drives");
         break;
         case 2:
-        if (siteId.T() > 0) {
-          url.I("/sites/");
-          url.eK(siteId.M());
-          url.v("/drives");
-        } else url.I("/sites/root/drives");
+        if (siteId.Length() > 0) {
+          url.Set("/sites/");
+          url.AppendUrlEncoded(siteId.M());
+          url.Append("/drives");
+        } else url.Set("/sites/root/drives");
         break;
         default:
-        if (userId.T() > 0) url.K("/users/%s/drives", userId.M());
-        else url.I("/me/drives");
+        if (userId.Length() > 0) url.Format("/users/%s/drives", userId.M());
+        else url.Set("/me/drives");
         break;
       }
       if (maxResults > 0) JJ("$top", maxResults);
@@ -532,7 +532,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     a(url.M(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
-    if (! (this.m && itemUrl.T() > 0)) ClearDrives();
+    if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
     ParseDrives();
     // Stores the next page link back into ItemUrl, so calling ListDrives again fetches the next
     // page. An empty value ends paging.
@@ -555,13 +555,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     a(this.copyStatusUrl.M(), 1, "");
     // The monitor response uses either key name for progress. Each value is reset on absence so
     // stale data from an earlier poll is not reported.
-    if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.I("0.0");
-    if (! TryGetValue("/json/status", this.copyStatus)) this.copyStatus.n();
-    if (! TryGetValue("/json/resourceId", this.resourceId)) this.resourceId.n();
+    if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.Set("0.0");
+    if (! TryGetValue("/json/status", this.copyStatus)) this.copyStatus.Clear();
+    if (! TryGetValue("/json/resourceId", this.resourceId)) this.resourceId.Clear();
     // A resourceId in the monitor response means the copy finished, even when the status field is
     // missing or says otherwise. Completion then forces the progress to 100.0.
-    if (this.resourceId.T() > 0) this.copyStatus.I("completed");
-    if (this.copyStatus.Z("completed")) this.percentComplete.I("100.0");
+    if (this.resourceId.Length() > 0) this.copyStatus.Set("completed");
+    if (this.copyStatus.EqualsIgnoreCase("completed")) this.percentComplete.Set("100.0");
   }
 
   public void QueryUploadStatus() {
@@ -591,14 +591,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     // A path that already starts with the endpoint is treated as an absolute URL, for example a
     // next link from a prior response. Any other path is made relative with a leading slash.
-    if (I(path) >= this.endpoint.T() && U(this.endpoint.M(), path, this.endpoint.T()) == 0) {
-      url.I(path);
+    if (I(path) >= this.endpoint.Length() && U(this.endpoint.M(), path, this.endpoint.Length()) == 0) {
+      url.Set(path);
       absoluteUrl = decodeQuery = true;
     } else {
       if (! (path[0] == '/')) {
-        url.K('/');
+        url.Append('/');
       }
-      url.v(path);
+      url.Append(path);
     }
 
     H(false, -1L, false);
@@ -616,9 +616,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     ResourceItem item = FindResource(this.remoteId.M(), this.remotePath.M());
     if (item == null) {
       TextBuffer message = new TextBuffer();
-      message.I("Could not find an item in the Resource");
-      message.v("s collection property");
-      message.M(" with the specified resource %s.", this.remoteId.T() > 0 ? "id" : "path");
+      message.Set("Could not find an item in the Resource");
+      message.Append("s collection property");
+      message.AppendFormat(" with the specified resource %s.", this.remoteId.Length() > 0 ? "id" : "path");
       throw new ServiceException(604, message.M());
     }
 
@@ -671,40 +671,40 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void AppendRelativePath(string path, TextBuffer url) {
     if (I(path) == 0) return;
     TextBuffer normalized = new TextBuffer();
-    normalized.I(path);
-    normalized.l();
-    normalized.S("\\\\", "/");
-    normalized.S("\\", "/");
+    normalized.Set(path);
+    normalized.Trim();
+    normalized.Replace("\\\\", "/");
+    normalized.Replace("\\", "/");
     // Graph path addressing uses "item:/relative/path". The colon is added once, and slashes are
     // merged so that exactly one separator joins the two parts. For example, "/me/drive/root" plus
     // "a\\b" becomes "/me/drive/root:/a/b".
-    if (! url.et(":")) {
-      url.K(':');
+    if (! url.Contains(":")) {
+      url.Append(':');
     }
-    if (url.ee("/") && normalized.eL("/")) {
+    if (url.EndsWith("/") && normalized.StartsWith("/")) {
       normalized.C(1);
-    } else if (! (url.ee("/") || normalized.eL("/"))) {
-      url.K('/');
+    } else if (! (url.EndsWith("/") || normalized.StartsWith("/"))) {
+      url.Append('/');
     }
 
-    url.eK(normalized.M());
+    url.AppendUrlEncoded(normalized.M());
   }
 
   private void BuildDriveUrl(TextBuffer url) {
-    if (this.driveId.T() > 0) {
-      url.I("/drives/");
-      url.eK(this.driveId.M());
-    } else if (this.groupId.T() > 0) {
-      url.I("/groups/");
-      url.eK(this.groupId.M());
-      url.v("/drive");
-    } else if (siteId.T() > 0) {
-      url.I("/sites/");
-      url.eK(siteId.M());
-      url.v("/drive");
+    if (this.driveId.Length() > 0) {
+      url.Set("/drives/");
+      url.AppendUrlEncoded(this.driveId.M());
+    } else if (this.groupId.Length() > 0) {
+      url.Set("/groups/");
+      url.AppendUrlEncoded(this.groupId.M());
+      url.Append("/drive");
+    } else if (siteId.Length() > 0) {
+      url.Set("/sites/");
+      url.AppendUrlEncoded(siteId.M());
+      url.Append("/drive");
     } else {
-      if (this.userId.T() > 0) url.K("/users/%s/drive", this.userId.M());
-      else url.I("/me/drive");
+      if (this.userId.Length() > 0) url.Format("/users/%s/drive", this.userId.M());
+      else url.Set("/me/drive");
     }
   }
 
@@ -719,33 +719,33 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void BuildResourceUrl(string action, string id, string path, string relative, string childPath, TextBuffer url) {
     BuildDriveUrl(url);
     if (I(id) > 0) {
-      url.v("/items/");
-      url.eK(id);
+      url.Append("/items/");
+      url.AppendUrlEncoded(id);
       AppendRelativePath(relative, url);
     } else if (I(path) > 0) {
-      url.v("/root");
+      url.Append("/root");
       AppendRelativePath(path, url);
-    } else if (this.specialFolder.T() > 0) {
-      url.M("/special/%s", this.specialFolder.M());
+    } else if (this.specialFolder.Length() > 0) {
+      url.AppendFormat("/special/%s", this.specialFolder.M());
       AppendRelativePath(path, url);
     } else {
-      url.v("/root");
+      url.Append("/root");
     }
 
     AppendRelativePath(childPath, url);
     // A path-addressed URL must close the path with ":" before the action, e.g.
     // "/root:/a/b:/copy". An id-addressed URL only needs "/", e.g. "/items/X/copy".
     if (I(action) > 0) {
-      if (url.et(":")) {
-        if (url.ee("/")) {
-          url.T(0, url.T() - 1);
+      if (url.Contains(":")) {
+        if (url.EndsWith("/")) {
+          url.KeepRange(0, url.Length() - 1);
         }
-        url.K(':');
+        url.Append(':');
       }
-      if (! url.ee("/")) {
-        url.K('/');
+      if (! url.EndsWith("/")) {
+        url.Append('/');
       }
-      url.v(action);
+      url.Append(action);
     }
   }
 
@@ -755,14 +755,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer savedHeaders = new TextBuffer();
     // The caller's custom headers are saved and restored in the finally block, so a Prefer or
     // If-Match header added for one request never leaks into the next.
-    savedHeaders.I(GetOtherHeaders());
+    savedHeaders.Set(GetOtherHeaders());
     if (copy) {
-      headers.I(GetOtherHeaders());
-      if (headers.T() > 0 && ! headers.ee("\r\n")) {
-        headers.v("\r\n");
+      headers.Set(GetOtherHeaders());
+      if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
+        headers.Append("\r\n");
       }
 
-      headers.v("Prefer: respond-async\r\n");
+      headers.Append("Prefer: respond-async\r\n");
     }
 
     BuildSelectedItemUrl(copy ? "copy" : "", "", url);
@@ -776,21 +776,21 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (I(targetParentId) > 0) {
       TextBuffer savedDriveId = new TextBuffer();
       TextBuffer parentRef = new TextBuffer();
-      parentRef.I(targetParentId);
+      parentRef.Set(targetParentId);
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
-      if (copy && this.copyToDrive.T() > 0) {
+      if (copy && this.copyToDrive.Length() > 0) {
         HeaderWriter.U("driveId", this.copyToDrive.M(), 2);
         // ResolveRootId builds its URL from driveId, so the target drive is swapped in briefly to
         // resolve "root" there. The original value is restored even if the lookup throws.
-        savedDriveId.I(driveId.M());
-        driveId.I(this.copyToDrive.M());
+        savedDriveId.Set(driveId.M());
+        driveId.Set(this.copyToDrive.M());
       }
 
       try {
         ResolveRootId(parentRef);
       } finally {
-        if (copy && this.copyToDrive.T() > 0) driveId.I(savedDriveId.M());
+        if (copy && this.copyToDrive.Length() > 0) driveId.Set(savedDriveId.M());
       }
 
       HeaderWriter.U("id", parentRef.M(), 2);
@@ -808,8 +808,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (copy) {
       // An asynchronous copy returns no item. The Location header is the only handle for polling
       // through CheckCopyStatus.
-      this.copyStatusUrl.I(eO("Location"));
-      if (this.copyStatusUrl.T() == 0) throw new ServiceException(600, "Server did not return copy status monitor URL.");
+      this.copyStatusUrl.Set(eO("Location"));
+      if (this.copyStatusUrl.Length() == 0) throw new ServiceException(600, "Server did not return copy status monitor URL.");
     }
   }
 
@@ -823,17 +823,17 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       eJ(true);
       // A Range header is sent when resuming a partial download (rct greater than 0) or when an
       // explicit range is set.
-      if (rct > 0L || base.R.T() > 0) {
-        headers.I(GetOtherHeaders());
-        savedHeaders.I(GetOtherHeaders());
-        if (headers.T() > 0 && ! headers.ee("\r\n")) {
-          headers.v("\r\n");
+      if (rct > 0L || base.R.Length() > 0) {
+        headers.Set(GetOtherHeaders());
+        savedHeaders.Set(GetOtherHeaders());
+        if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
+          headers.Append("\r\n");
         }
 
         eG(range);
-        headers.v("Range: ");
-        headers.e(range.S());
-        headers.v("\r\n");
+        headers.Append("Range: ");
+        headers.Append(range.GetText());
+        headers.Append("\r\n");
         SetOtherHeaders(headers.M());
       }
 
@@ -884,8 +884,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void ListSubSites(TextBuffer result) {
     TextBuffer url = new TextBuffer();
     StringList ids = new StringList();
-    url.I("/sites");
-    if (siteId.T() > 0) url.M("/%s/sites", siteId.M());
+    url.Set("/sites");
+    if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.M());
     else Jm("search", "");
     Jm("$select", "id");
     a(url.M(), 1, "");
@@ -910,8 +910,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void ListUserGroups(TextBuffer result) {
     TextBuffer url = new TextBuffer();
     StringList ids = new StringList();
-    if (userId.T() > 0) url.K("/users/%s/memberOf", userId.M());
-    else url.I("/me/memberOf");
+    if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.M());
+    else url.Set("/me/memberOf");
     Jm("$select", "id");
     a(url.M(), 1, "");
     SetPath("/json/value");
@@ -940,44 +940,44 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     bool isNextLink = true;
     switch (mode) {
       case 0:
-      if (deltaToken.ev("latest")) {
+      if (deltaToken.EqualsText("latest")) {
         Jm("token", "latest");
-        this.deltaToken.n();
+        this.deltaToken.Clear();
       }
-      if (this.deltaToken.T() > 0) {
-        url.I(this.deltaToken.M());
-      } else if (this.nextLink.T() > 0) {
-        url.I(this.nextLink.M());
+      if (this.deltaToken.Length() > 0) {
+        url.Set(this.deltaToken.M());
+      } else if (this.nextLink.Length() > 0) {
+        url.Set(this.nextLink.M());
       } else {
         BuildItemUrl("delta", "", "", url);
         isNextLink = false;
       }
       break;
       case 1:
-      if (this.parentId.T() > 0) {
-        url.I(this.parentId.M());
+      if (this.parentId.Length() > 0) {
+        url.Set(this.parentId.M());
       } else {
         BuildSelectedItemUrl("children", "", url);
         isNextLink = false;
       }
       break;
       case 3:
-      if (this.parentId.T() > 0) {
-        url.I(this.parentId.M());
+      if (this.parentId.Length() > 0) {
+        url.Set(this.parentId.M());
       } else {
-        if (this.userId.T() > 0) url.K("/users/%s/drive/sharedWithMe", this.userId.M());
-        else url.I("/me/drive/sharedWithMe");
+        if (this.userId.Length() > 0) url.Format("/users/%s/drive/sharedWithMe", this.userId.M());
+        else url.Set("/me/drive/sharedWithMe");
         isNextLink = false;
       }
       break;
       case 2:
-      if (this.searchLink.T() > 0) {
-        url.I(this.searchLink.M());
+      if (this.searchLink.Length() > 0) {
+        url.Set(this.searchLink.M());
       } else {
         BuildSelectedItemUrl("search", "", url);
-        url.v("(q='");
-        url.eK(query);
-        url.v("')");
+        url.Append("(q='");
+        url.AppendUrlEncoded(query);
+        url.Append("')");
         isNextLink = false;
       }
       break;
@@ -1015,7 +1015,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SetPath("/json/value");
     for (int count = base.ChildCount(), i = 1; i <= count; i++) {
       DriveInfo drive = new DriveInfo();
-      path.K("/json/value/[%d]", i);
+      path.Format("/json/value/[%d]", i);
       ReadDrive(path.M(), drive);
       AddDrive(drive);
       OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
@@ -1043,7 +1043,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SetPath("/json/value");
     for (int count = base.ChildCount(), i = 1; i <= count; i++) {
       ResourceItem item = new ResourceItem();
-      path.K(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
+      path.Format(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
       ReadResource(path.M(), item);
       AddResource(item);
       FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
@@ -1068,13 +1068,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (PathExistsWithSuffix(path, "/parentReference/id")) item.D(base.NodeText());
     item.ll("");
     if (PathExistsWithSuffix(path, "/parentReference/path")) {
-      parentPath.I(base.NodeText());
+      parentPath.Set(base.NodeText());
       // Keeps only the part after the first ':' of a parentReference path such as
       // "/drive/root:/a/b", giving "/a/b". The item path then becomes "/a/b/name". With no colon,
       // the whole string is kept.
-      item.lW(parentPath.ef(parentPath.eR(':') + 1));
-      if (parentPath.T() > 0) {
-        parentPath.K("%s/%s", item.pa(), item.pv());
+      item.lW(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
+      if (parentPath.Length() > 0) {
+        parentPath.Format("%s/%s", item.pa(), item.pv());
         item.ll(parentPath.M());
       }
     }
@@ -1095,22 +1095,22 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void ParseUploadStatus() {
     TextBuffer range = new TextBuffer();
     base.ContentWriter.M("/json/expirationDateTime");
-    uploadExpDate.I(base.ContentWriter.n());
+    uploadExpDate.Set(base.ContentWriter.n());
     base.ContentWriter.M("/json/nextExpectedRanges/[1]");
-    range.I(base.ContentWriter.n());
-    int dash = range.eR('-');
+    range.Set(base.ContentWriter.n());
+    int dash = range.IndexOf('-');
     // nextExpectedRanges looks like "start-" or "start-end". The start offset becomes the resume
     // position, e.g. "327680-" gives 327680. A leading dash or no dash at all is rejected.
     if (dash > 0) {
-      range.T(0, dash);
-      rct = range.D();
+      range.KeepRange(0, dash);
+      rct = range.ToLong();
     } else throw new ServiceException(600, "Could not parse upload response.");
   }
 
   private void UpdateConflictBehavior() {
     // Precedence: rename if RenameIfExists is set, otherwise replace if the base overwrite flag
     // rcr is set, otherwise fail.
-    this.conflictBehavior.I(renameIfExists ? "rename" : rcr ? "replace" : "fail");
+    this.conflictBehavior.Set(renameIfExists ? "rename" : rcr ? "replace" : "fail");
 
   }
 
@@ -1118,16 +1118,16 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     TextBuffer headers = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
-    savedHeaders.I(GetOtherHeaders());
-    headers.I(GetOtherHeaders());
-    if (headers.T() > 0 && ! headers.ee("\r\n")) {
-      headers.v("\r\n");
+    savedHeaders.Set(GetOtherHeaders());
+    headers.Set(GetOtherHeaders());
+    if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
+      headers.Append("\r\n");
     }
 
     if (! isNew && I(item.F()) > 0) {
       // When replacing an existing item, If-Match with its eTag makes the server refuse the
       // session if the file changed since it was listed.
-      headers.M("If-Match: %s\r\n", item.F());
+      headers.AppendFormat("If-Match: %s\r\n", item.F());
     }
 
     if (isNew) BuildSelectedItemUrl("createUploadSession", item.pv(), url);
@@ -1140,7 +1140,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.M() : "replace", 2);
     if (isNew) {
       HeaderWriter.U("name", item.pv(), 2);
-      if (this.clientCreatedTime.T() > 0 || this.clientModifiedTime.T() > 0) {
+      if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
         HeaderWriter.K("fileSystemInfo");
         HeaderWriter.jf();
         WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
@@ -1165,18 +1165,18 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void ResolveRootId(TextBuffer id) {
     // The literal "root" is swapped for the drive root's real id, which the parentReference body
     // needs. Any other value is passed through unchanged.
-    if (! id.ev("root")) return;
+    if (! id.EqualsText("root")) return;
     TextBuffer url = new TextBuffer();
     BuildDriveUrl(url);
-    url.v("/root");
+    url.Append("/root");
     Jm("$select", "id");
     a(url.M(), 1, "");
     SetPath("/json/id");
-    id.I(base.NodeText());
+    id.Set(base.NodeText());
   }
 
   private void UploadResource(ResourceItem item, bool isNew) {
-    if (rcv && rct > 0L && resumeUrl.T() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
+    if (rcv && rct > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
     my();
     TextBuffer tempPath = new TextBuffer();
     bool usingTempFile = false;
@@ -1195,8 +1195,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer savedHeaders = new TextBuffer();
     int savedMode = tt();
     try {
-      savedContentType.I(ig());
-      savedHeaders.I(GetOtherHeaders());
+      savedContentType.Set(ig());
+      savedHeaders.Set(GetOtherHeaders());
       mR();
       base.N = true;
       // Zero-byte files go through a single PUT to /content, because the upload session path needs
@@ -1235,7 +1235,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   private void EnsureResourceSelected() {
-    if (this.remoteId.T() == 0 && this.remotePath.T() == 0) throw new ServiceException(604, "A resource must be selected using RemoteId or RemotePath before attempting this operation.");
+    if (this.remoteId.Length() == 0 && this.remotePath.Length() == 0) throw new ServiceException(604, "A resource must be selected using RemoteId or RemotePath before attempting this operation.");
   }
 
   private void UpdateResourceMetadata(ResourceItem item) {
@@ -1243,14 +1243,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer headers = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
     TextBuffer parentRef = new TextBuffer();
-    savedHeaders.I(GetOtherHeaders());
-    headers.I(GetOtherHeaders());
-    if (headers.T() > 0 && ! headers.ee("\r\n")) {
-      headers.v("\r\n");
+    savedHeaders.Set(GetOtherHeaders());
+    headers.Set(GetOtherHeaders());
+    if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
+      headers.Append("\r\n");
     }
 
     if (I(item.F()) > 0) {
-      headers.M("If-Match: %s\r\n", item.F());
+      headers.AppendFormat("If-Match: %s\r\n", item.F());
     }
 
     BuildItemUrl("", item.Z(), item.pj(), url);
@@ -1260,23 +1260,23 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.M(), 2);
     HeaderWriter.U("name", item.pv(), 2);
     WriteStringField("description", item.U(), 2);
-    parentRef.I(item.pc());
+    parentRef.Set(item.pc());
     ResolveRootId(parentRef);
-    if (parentRef.T() > 0) {
+    if (parentRef.Length() > 0) {
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
       HeaderWriter.U("id", parentRef.M(), 2);
       HeaderWriter.jR();
     } else if (I(item.pa()) > 0) {
-      parentRef.I("/drive/root:");
-      parentRef.v(item.pa());
+      parentRef.Set("/drive/root:");
+      parentRef.Append(item.pa());
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
       HeaderWriter.U("path", parentRef.M(), 2);
       HeaderWriter.jR();
     }
 
-    if (this.clientCreatedTime.T() > 0 || this.clientModifiedTime.T() > 0) {
+    if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
       HeaderWriter.K("fileSystemInfo");
       HeaderWriter.jf();
       WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
@@ -1292,11 +1292,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetOtherHeaders(savedHeaders.M());
     }
 
-    if (this.clientCreatedTime.T() > 0) {
+    if (this.clientCreatedTime.Length() > 0) {
       item.l(this.clientCreatedTime.M());
     }
 
-    if (this.clientModifiedTime.T() > 0) {
+    if (this.clientModifiedTime.Length() > 0) {
       item.p(this.clientModifiedTime.M());
     }
   }
@@ -1326,33 +1326,33 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendRequestBody(resumeUrl.M(), 5, fragment.v(), fragment.l(), true);
     rct = total;
     TextBuffer status = new TextBuffer();
-    status.I(iz());
-    if (status.et("202")) ParseUploadStatus();
+    status.Set(iz());
+    if (status.Contains("202")) ParseUploadStatus();
   }
 
   private void SetContentRange(long start, long end, long total) {
     TextBuffer header = new TextBuffer();
-    header.v("Content-Range: bytes ");
-    header.o(start);
-    header.K('-');
-    header.o(end);
-    header.K('/');
-    header.o(total);
-    header.v("\r\n");
+    header.Append("Content-Range: bytes ");
+    header.Append(start);
+    header.Append('-');
+    header.Append(end);
+    header.Append('/');
+    header.Append(total);
+    header.Append("\r\n");
     SetOtherHeaders(header.M());
   }
 
   private void BuildRequestUrl(string path, TextBuffer url) {
     if (! absoluteUrl) {
-      url.I(this.endpoint.M());
-      url.v("/v1.0");
+      url.Set(this.endpoint.M());
+      url.Append("/v1.0");
     }
 
-    url.v(path);
+    url.Append(path);
     // Query parameters already in the path, such as those in next links, are split out and
     // re-added through Jm, so they merge with the configured parameters into one query string.
     // Pairs with an empty name are dropped.
-    url.p();
+    url.Trim();
     if (skipQueryParams) return;
     int queryStart;
     for (int i = 0; i < this.queryParams.Count; i++) {
@@ -1360,30 +1360,30 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       Jm(param.b(), param.n());
     }
 
-    queryStart = url.eR('?');
+    queryStart = url.IndexOf('?');
     if (queryStart > -1) {
       StringList pairs = new StringList();
-      J(url.ef(queryStart + 1), "&", pairs);
-      url.T(0, queryStart);
+      J(url.SubstringFrom(queryStart + 1), "&", pairs);
+      url.KeepRange(0, queryStart);
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
       int index = 0;
       while (index < pairs.x()) {
-        name.I(pairs.H(index));
-        int separator = name.eR('=');
-        if (separator >= 0 && separator < name.T() - 1) {
+        name.Set(pairs.H(index));
+        int separator = name.IndexOf('=');
+        if (separator >= 0 && separator < name.Length() - 1) {
           if (separator == 0) {
             index++;
             continue;
           }
-          value.I(name.ef(separator + 1));
-          name.T(0, separator);
-        } else value.n();
+          value.Set(name.SubstringFrom(separator + 1));
+          name.KeepRange(0, separator);
+        } else value.Clear();
         if (decodeQuery) {
-          name.W();
-          value.W();
-          if (ByteArrayHelper.fN(value.S())) {
-            value.p(value.S());
+          name.UrlDecode();
+          value.UrlDecode();
+          if (ByteArrayHelper.fN(value.GetText())) {
+            value.p(value.GetText());
           }
         }
 
@@ -1394,10 +1394,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     for (int i = 0; i < this.rda.Count; i++) {
       NameValuePair param = (NameValuePair)this.rda[i];
-      url.K(i > 0 ? '&' : '?');
-      url.eK(param.b());
-      url.K('=');
-      url.eK(param.n());
+      url.Append(i > 0 ? '&' : '?');
+      url.AppendUrlEncoded(param.b());
+      url.Append('=');
+      url.AppendUrlEncoded(param.n());
     }
   }
 
@@ -1405,7 +1405,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (length < 0) length = body.Length;
     // A token is fetched from OAuth only when none was set explicitly. Pre-signed URLs skip this
     // step entirely.
-    if (this.oauth.HasAccessToken() && ! this.omitAuthorization && this.accessToken.T() == 0) {
+    if (this.oauth.HasAccessToken() && ! this.omitAuthorization && this.accessToken.Length() == 0) {
       if (oauth.IsAutomaticRefresh()) oauth.FetchAccessToken(false);
       base.SetAccessToken(oauth.GetAccessToken());
     }
@@ -1414,7 +1414,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer savedToken = new TextBuffer();
     try {
       if (this.omitAuthorization) {
-        savedToken.I(base.GetAccessToken());
+        savedToken.Set(base.GetAccessToken());
         base.SetAccessToken("");
       }
 
@@ -1425,7 +1425,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     } finally {
       // The token is restored only when one was saved, so a request made with omitAuthorization
       // cannot wipe the bearer token for later calls.
-      if (savedToken.T() > 0) {
+      if (savedToken.Length() > 0) {
         base.SetAccessToken(savedToken.M());
       }
 
@@ -1449,22 +1449,22 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     try {
       base.ContentWriter.I(response.M());
       base.ContentWriter.jI();
-      message.I("Server Error");
+      message.Set("Server Error");
       if (base.PathExists("/json/error/code")) {
-        message.M(" [%s]: ", base.NodeText());
+        message.AppendFormat(" [%s]: ", base.NodeText());
       } else {
-        message.v(": ");
+        message.Append(": ");
       }
 
       base.ContentWriter.M("/json/error/message");
-      message.v(base.ContentWriter.n());
+      message.Append(base.ContentWriter.n());
     } catch (System.Exception) {
-      message.J(response.S());
+      message.Append(response.GetText());
     }
 
     // Authentication failures map to error 603, so callers can tell them apart from general server
     // errors (600).
-    if (message.et("accessDenied") || message.et("unauthenticated") || message.et("Unauthorized")) {
+    if (message.Contains("accessDenied") || message.Contains("unauthenticated") || message.Contains("Unauthorized")) {
       throw new ServiceException(603, message.M());
     }
 

@@ -87,24 +87,24 @@ namespace CloudStorage {
       er("application/json");
 
       account.x();
-      listCursor.n();
-      createLinkExpiration.n();
-      createLinkPassword.n();
-      dateFormat.n();
-      revisionId.n();
-      changeMarker.n();
+      listCursor.Clear();
+      createLinkExpiration.Clear();
+      createLinkPassword.Clear();
+      dateFormat.Clear();
+      revisionId.Clear();
+      changeMarker.Clear();
       requestHeaders.Clear();
       resources.Clear();
       uploadContent.q();
-      folderCursor.n();
-      fileCategories.n();
-      fileExtensions.n();
-      searchCursor.n();
+      folderCursor.Clear();
+      fileCategories.Clear();
+      fileExtensions.Clear();
+      searchCursor.Clear();
       sharedLinks.Clear();
-      sharedLinksCursor.n();
-      clientModifiedTime.n();
-      uploadSessionId.n();
-      requestBody.n();
+      sharedLinksCursor.Clear();
+      clientModifiedTime.Clear();
+      uploadSessionId.Clear();
+      requestBody.Clear();
       oauth.ConfigureParams("https://www.dropbox.com/oauth2/authorize", "https://api.dropboxapi.com/oauth2/token", "");
     }
 
@@ -113,7 +113,7 @@ namespace CloudStorage {
     }
 
     public override void SetRequestBody(string value) {
-      requestBody.I(value);
+      requestBody.Set(value);
       base.SetRequestBody(value);
     }
 
@@ -132,7 +132,7 @@ namespace CloudStorage {
       if (I(value) > 0 && I(ResetHeaderWriter()) > 0) {
         SetChangeMarker("");
       }
-      listCursor.I(value);
+      listCursor.Set(value);
     }
 
     public int GetCreateLinkVisibility() {
@@ -159,7 +159,7 @@ namespace CloudStorage {
 
     public void HasPath(string value) {
       if (I(value) > 0 && !IsRevision(value)) throw new ServiceException(202, "Invalid revision Id, must start with \"rev:\".");
-      revisionId.I(value);
+      revisionId.Set(value);
     }
 
     public int GetListRevisionsMode() {
@@ -208,7 +208,7 @@ namespace CloudStorage {
       if (I(value) > 0 && I(GetListCursor()) > 0) {
         SetListCursor("");
       }
-      changeMarker.I(value);
+      changeMarker.Set(value);
     }
 
     public ObjectList GetRequestHeaders() {
@@ -236,7 +236,7 @@ namespace CloudStorage {
     }
 
     public void SetFolderCursor(string value) {
-      folderCursor.I(value);
+      folderCursor.Set(value);
     }
 
     public ObjectList GetResourceResults() {
@@ -248,7 +248,7 @@ namespace CloudStorage {
     }
 
     public void SetFileCategories(string value) {
-      fileCategories.I(value);
+      fileCategories.Set(value);
     }
 
     public string GetFileExtensions() {
@@ -256,7 +256,7 @@ namespace CloudStorage {
     }
 
     public void SetFileExtensions(string value) {
-      fileExtensions.I(value);
+      fileExtensions.Set(value);
     }
 
     public int GetSearchMode() {
@@ -273,7 +273,7 @@ namespace CloudStorage {
     }
 
     public void SetSearchCursor(string value) {
-      searchCursor.I(value);
+      searchCursor.Set(value);
     }
 
     public bool GetSearchFilenameOnly() {
@@ -289,7 +289,7 @@ namespace CloudStorage {
     }
 
     public void SetSharedLinksCursor(string value) {
-      sharedLinksCursor.I(value);
+      sharedLinksCursor.Set(value);
     }
 
     public ObjectList GetSharedLinkResults() {
@@ -328,7 +328,7 @@ namespace CloudStorage {
     }
 
     public void SetUploadSessionId(string value) {
-      uploadSessionId.I(value);
+      uploadSessionId.Set(value);
     }
 
     public ClientProfile GetOAuthState() {
@@ -358,19 +358,19 @@ namespace CloudStorage {
         allowOwnershipTransfers = setting.g();
       } else if (setting.l("ClientModifiedTime")) {
         if (setting.p()) return clientModifiedTime.M();
-        clientModifiedTime.I(setting.e());
+        clientModifiedTime.Set(setting.e());
       } else if (setting.l("CreateLinkExpiration")) {
         if (setting.p()) return createLinkExpiration.M();
-        createLinkExpiration.I(setting.e());
+        createLinkExpiration.Set(setting.e());
       } else if (setting.l("CreateLinkPassword")) {
         if (setting.p()) return createLinkPassword.M();
-        createLinkPassword.I(setting.e());
+        createLinkPassword.Set(setting.e());
       } else if (setting.l("CreateLinkVisibility")) {
         if (setting.p()) return GetCreateLinkVisibility().ToString() ?? "";
         SetCreateLinkVisibility(setting.W());
       } else if (setting.l("DateFormat")) {
         if (setting.p()) return dateFormat.M();
-        dateFormat.I(setting.e());
+        dateFormat.Set(setting.e());
       } else if (setting.l("IfRevision")) {
         if (setting.p()) return GetRevisionId();
         HasPath(setting.e());
@@ -463,7 +463,7 @@ namespace CloudStorage {
 
       // Password visibility requires a password before any request is sent. For other visibilities
       // the password field is written empty.
-      if (createLinkVisibility == 2 && createLinkPassword.T() == 0) throw new ServiceException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
+      if (createLinkVisibility == 2 && createLinkPassword.Length() == 0) throw new ServiceException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
 
       base.ResetHeaderWriter();
       HeaderWriter.jf();
@@ -473,7 +473,7 @@ namespace CloudStorage {
 
       VisibilityToString(createLinkVisibility, path);
       WriteRaw("requested_visibility", path.M());
-      path.I(createLinkVisibility == 2 ? createLinkPassword.M() : "");
+      path.Set(createLinkVisibility == 2 ? createLinkPassword.M() : "");
       WriteStringField("link_password", path.M(), 2);
       WriteStringField("expires", createLinkExpiration.M(), 2);
       HeaderWriter.jR();
@@ -526,12 +526,12 @@ namespace CloudStorage {
         if (isExport && rcq.v() > 0 && rcx == null) {
           var extension = new TextBuffer();
           var localFile = new TextBuffer();
-          extension.I(".");
-          extension.v(metadata.a());
-          extension.o();
-          localFile.I(rcq.a());
-          localFile.o();
-          if (!localFile.ee(extension.M())) {
+          extension.Set(".");
+          extension.Append(metadata.a());
+          extension.ToLower();
+          localFile.Set(rcq.a());
+          localFile.ToLower();
+          if (!localFile.EndsWith(extension.M())) {
             rcq.U(".");
             rcq.U(metadata.a());
             Pu(rcq);
@@ -574,10 +574,10 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
       var url = new TextBuffer();
-      url.I("https://api.dropboxapi.com/2/files/list_folder");
+      url.Set("https://api.dropboxapi.com/2/files/list_folder");
       // Asks only for a cursor, with no entries. That cursor becomes the change marker used by
       // WaitForChanges and by later listings.
-      url.v("/get_latest_cursor");
+      url.Append("/get_latest_cursor");
       base.ResetHeaderWriter();
       HeaderWriter.jf();
       WriteRaw("path", path.M());
@@ -625,12 +625,12 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("Resource", resource, true, true, true, false, true, path);
       base.ResetHeaderWriter();
-      if (sharedLinksCursor.T() > 0) {
+      if (sharedLinksCursor.Length() > 0) {
         HeaderWriter.jf();
         WriteRaw("cursor", sharedLinksCursor.M());
         HeaderWriter.jR();
       }
-      else if (path.T() > 0) {
+      else if (path.Length() > 0) {
         HeaderWriter.jf();
         WriteRaw("path", path.M());
         HeaderWriter.jR();
@@ -640,7 +640,7 @@ namespace CloudStorage {
       }
       a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.I());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
-      if (base.m == false || sharedLinksCursor.T() == 0) {
+      if (base.m == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
       }
       ParseSharedLinks();
@@ -694,12 +694,12 @@ namespace CloudStorage {
       if (I(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
 
       var url = new TextBuffer();
-      url.I("https://api.dropboxapi.com/2");
+      url.Set("https://api.dropboxapi.com/2");
       // A leading "/" is added when the request path does not start with one.
       if (!(requestPath[0] == '/')) {
-        url.K('/');
+        url.Append('/');
       }
-      url.v(requestPath);
+      url.Append(requestPath);
       // A request without a body omits the content type.
       if (I(body) == 0) omitContentType = true;
       H(false, -1L, false);
@@ -716,17 +716,17 @@ namespace CloudStorage {
       var mode = new TextBuffer();
       // An IfRevision value selects update mode, which takes precedence over overwrite or add. Ids
       // are accepted for the target only when the mode is not add.
-      if (revisionId.T() > 0) {
-        mode.I("update");
+      if (revisionId.Length() > 0) {
+        mode.Set("update");
       }
       else if (renameIfExists == false && rcr) {
-        mode.I("overwrite");
+        mode.Set("overwrite");
       }
       else {
-        mode.I("add");
+        mode.Set("add");
       }
       var path = new TextBuffer();
-      NormalizeResourcePath("NewFileResource", resource, true, true, !mode.Z("add"), false, false, path);
+      NormalizeResourcePath("NewFileResource", resource, true, true, !mode.EqualsIgnoreCase("add"), false, false, path);
       UploadResource(path.M(), mode.M());
       SetPath("/json/id");
       return NodeText();
@@ -735,7 +735,7 @@ namespace CloudStorage {
     public bool WaitForChanges(int timeout) {
       // The accepted range of 30 to 480 seconds is enforced here, before any request is sent.
       if (timeout < 30 || timeout > 480) throw new ServiceException(202, "Timeout must be a value in the range 30-480 (inclusive).");
-      if (changeMarker.T() == 0) throw new ServiceException(202, "NextChangeMarker must be populated before calling this method.");
+      if (changeMarker.Length() == 0) throw new ServiceException(202, "NextChangeMarker must be populated before calling this method.");
 
       base.ResetHeaderWriter();
       HeaderWriter.jf();
@@ -767,7 +767,7 @@ namespace CloudStorage {
       // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
       // after the fields closes the extra commit object.
       if (length > 0L && rcv) {
-        if (uploadSessionId.T() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
+        if (uploadSessionId.Length() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
 
         HeaderWriter.K("cursor");
         HeaderWriter.jf();
@@ -799,32 +799,32 @@ namespace CloudStorage {
       if (length > 0L && rcv) {
         HeaderWriter.jR();
       }
-      result.I(HeaderWriter.I());
+      result.Set(HeaderWriter.I());
     }
 
     private void NormalizeResourcePath(string parameterName, string value, bool allowPath, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer result) {
       var text = new TextBuffer();
-      text.I(value);
+      text.Set(value);
       // One trailing slash is removed first, so "/a/b/" is treated as "/a/b".
-      if (text.T() > 0 && text.eI(text.T() - 1) == '/') {
-        text.T(0, text.T() - 1);
+      if (text.Length() > 0 && text.CharAt(text.Length() - 1) == '/') {
+        text.KeepRange(0, text.Length() - 1);
       }
       // The empty value, id path, bare id and revision forms are accepted exactly as given. A
       // plain path gets a leading "/" added and must then pass IsValidPath.
-      if ((allowEmpty && text.T() == 0) || (allowIdPath && IsIdPath(text.M())) || (allowId && IsId(text.M())) || (allowRevision && IsRevision(text.M()))) {
-        result.I(text.M());
+      if ((allowEmpty && text.Length() == 0) || (allowIdPath && IsIdPath(text.M())) || (allowId && IsId(text.M())) || (allowRevision && IsRevision(text.M()))) {
+        result.Set(text.M());
         return;
       }
-      if (allowPath && text.T() > 0) {
-        if (!(text.eI(0) == '/')) {
-          result.I("/");
+      if (allowPath && text.Length() > 0) {
+        if (!(text.CharAt(0) == '/')) {
+          result.Set("/");
         }
-        result.v(text.M());
+        result.Append(text.M());
         if (IsValidPath(result.M())) return;
-        result.n();
+        result.Clear();
       }
 
-      text.K("Invalid value \"%s\" provided for the '%s' parameter.", value, parameterName);
+      text.Format("Invalid value \"%s\" provided for the '%s' parameter.", value, parameterName);
       throw new ServiceException(604, text.M());
     }
 
@@ -843,19 +843,19 @@ namespace CloudStorage {
     private void DownloadFrom(string url, bool directDownload) {
       var headers = new TextBuffer();
       var originalHeaders = new TextBuffer();
-      originalHeaders.I(GetOtherHeaders());
+      originalHeaders.Set(GetOtherHeaders());
       try {
         eJ(directDownload);
         // When resuming from a non-zero offset, an open-ended Range header is added. For example,
         // offset 1000 sends "Range: bytes=1000-". The original headers are restored afterwards.
         if (rct > 0L) {
-          headers.I(GetOtherHeaders());
-          if (headers.T() > 0 && !headers.ee("\r\n")) {
-            headers.v("\r\n");
+          headers.Set(GetOtherHeaders());
+          if (headers.Length() > 0 && !headers.EndsWith("\r\n")) {
+            headers.Append("\r\n");
           }
-          headers.v("Range: bytes=");
-          headers.o(rct);
-          headers.v("-\r\n");
+          headers.Append("Range: bytes=");
+          headers.Append(rct);
+          headers.Append("-\r\n");
           SetOtherHeaders(headers.M());
         }
         omitContentType = true;
@@ -924,37 +924,37 @@ namespace CloudStorage {
     private void VisibilityToString(int visibility, TextBuffer result) {
       switch (visibility) {
         case 1:
-          result.I("team_only");
+          result.Set("team_only");
           break;
         case 2:
-          result.I("password");
+          result.Set("password");
           break;
         case 3:
-          result.I("team_and_password");
+          result.Set("team_and_password");
           break;
         case 4:
-          result.I("shared_folder_only");
+          result.Set("shared_folder_only");
           break;
         default:
-          result.I("public");
+          result.Set("public");
           break;
       }
     }
 
     private void RevisionsModeToString(int mode, TextBuffer result) {
       if (mode == 1) {
-        result.I("path");
+        result.Set("path");
       }
       else if (mode == 2) {
-        result.I("id");
+        result.Set("id");
       }
       else throw new ServiceException(508, "Invalid list revisions mode.");
     }
 
     private void SearchModeToString(int mode, TextBuffer result) {
-      if (mode == 1) result.I("deleted");
+      if (mode == 1) result.Set("deleted");
 
-      else result.I("active");
+      else result.Set("active");
     }
 
     protected internal void GetMetadata(string path, ResourceMetadata result) {
@@ -968,21 +968,21 @@ namespace CloudStorage {
     }
 
     private void ThumbnailFormatToString(int format, TextBuffer result) {
-      if (format == 1) result.I("png");
+      if (format == 1) result.Set("png");
 
-      else result.I("jpeg");
+      else result.Set("jpeg");
     }
 
     private void ThumbnailModeToString(int mode, TextBuffer result) {
       switch (mode) {
         case 1:
-          result.I("bestfit");
+          result.Set("bestfit");
           break;
         case 2:
-          result.I("fitone_bestfit");
+          result.Set("fitone_bestfit");
           break;
         default:
-          result.I("strict");
+          result.Set("strict");
           break;
       }
     }
@@ -990,31 +990,31 @@ namespace CloudStorage {
     private void ThumbnailSizeToString(int size, TextBuffer result) {
       switch (size) {
         case 0:
-          result.I("w32h32");
+          result.Set("w32h32");
           break;
         case 2:
-          result.I("w128h128");
+          result.Set("w128h128");
           break;
         case 3:
-          result.I("w256h256");
+          result.Set("w256h256");
           break;
         case 4:
-          result.I("w480h320");
+          result.Set("w480h320");
           break;
         case 5:
-          result.I("w640h480");
+          result.Set("w640h480");
           break;
         case 6:
-          result.I("w960h640");
+          result.Set("w960h640");
           break;
         case 7:
-          result.I("w1024h768");
+          result.Set("w1024h768");
           break;
         case 8:
-          result.I("w2048h1536");
+          result.Set("w2048h1536");
           break;
         default:
-          result.I("w64h64");
+          result.Set("w64h64");
           break;
       }
     }
@@ -1050,19 +1050,19 @@ namespace CloudStorage {
         case 1:
           var cursor = new TextBuffer();
           if (operation == 1) {
-            continuing = (folderCursor.T() > 0);
+            continuing = (folderCursor.Length() > 0);
             cursor.eG(folderCursor);
           }
           else {
-            continuing = (listCursor.T() > 0);
+            continuing = (listCursor.Length() > 0);
             // With no list cursor, the change marker is used as the cursor. A marker left by
             // ListFolder or by a finished listing therefore makes the next call return only the
             // changes since then instead of listing from the start.
             cursor.eG(continuing == false ? changeMarker : listCursor);
           }
-          url.I("https://api.dropboxapi.com/2/files/list_folder");
-          if (cursor.T() > 0) {
-            url.v("/continue");
+          url.Set("https://api.dropboxapi.com/2/files/list_folder");
+          if (cursor.Length() > 0) {
+            url.Append("/continue");
             WriteRaw("cursor", cursor.M());
           }
           else {
@@ -1079,7 +1079,7 @@ namespace CloudStorage {
           // A mode of 0 means automatic: a bare "id:" value is listed by id and anything else by
           // path.
           var mode = ((listRevisionsMode != 0) ? listRevisionsMode : (IsId(path) ? 2 : 1));
-          url.I("https://api.dropboxapi.com/2/files/list_revisions");
+          url.Set("https://api.dropboxapi.com/2/files/list_revisions");
           RevisionsModeToString(mode, value);
           WriteRaw("path", path);
           WriteRaw("mode", value.M());
@@ -1088,14 +1088,14 @@ namespace CloudStorage {
           }
           break;
         case 3:
-          if (searchCursor.T() > 0) {
+          if (searchCursor.Length() > 0) {
             continuing = true;
-            url.I("https://api.dropboxapi.com/2/files/search/continue_v2");
+            url.Set("https://api.dropboxapi.com/2/files/search/continue_v2");
             WriteRaw("cursor", searchCursor.M());
           }
           else {
             var items = new StringList();
-            url.I("https://api.dropboxapi.com/2/files/search_v2");
+            url.Set("https://api.dropboxapi.com/2/files/search_v2");
             WriteRaw("query", query);
             HeaderWriter.K("options");
             HeaderWriter.jf();
@@ -1227,7 +1227,7 @@ namespace CloudStorage {
       var index = 1;
       while (!(index > count)) {
         var resource = new ResourceMetadata();
-        path.K(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
+        path.Format(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
         ParseResource(path.M(), resource);
         if (deleted) {
           resource.Pw(true);
@@ -1242,9 +1242,9 @@ namespace CloudStorage {
       var text = new TextBuffer();
       var isFile = true;
       if (PathExistsWithSuffix(path, "/.tag")) {
-        text.I(NodeText());
-        result.Pw(text.Z("deleted"));
-        isFile = (text.Z("folder") == false ? true : false);
+        text.Set(NodeText());
+        result.Pw(text.EqualsIgnoreCase("deleted"));
+        isFile = (text.EqualsIgnoreCase("folder") == false ? true : false);
       }
       result.PQ((isFile ? 0 : 1));
       if (PathExistsWithSuffix(path, "/name")) {
@@ -1294,11 +1294,11 @@ namespace CloudStorage {
         result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.M()));
       }
       if (PathExistsWithSuffix(path, "/rev")) {
-        text.I("rev:");
+        text.Set("rev:");
         // The "rev:" prefix is added so revisions match what IsRevision accepts. An empty rev is
         // not stored.
-        text.v(NodeText());
-        if (text.T() > 4) {
+        text.Append(NodeText());
+        if (text.Length() > 4) {
           result.PR(text.M());
         }
       }
@@ -1314,7 +1314,7 @@ namespace CloudStorage {
       var index = 1;
       while (!(index > count)) {
         var link = new SharedLinkInfo();
-        path.K("/json/links/[%d]", index);
+        path.Format("/json/links/[%d]", index);
         ParseSharedLink(path.M(), link);
         sharedLinks.Add(link);
         FireSharedLinkList(link.g(), link.I(), link.b(), link.x(), link.S(), link.e(), link.M());
@@ -1354,18 +1354,18 @@ namespace CloudStorage {
 
       var id = new TextBuffer();
       var metadata = new ResourceMetadata();
-      id.I(path.M());
+      id.Set(path.M());
       // The id is cut at its first "/", the id's current lowercase path is looked up, and that
       // path replaces the id in the buffer.
-      id.T(0, id.eR('/'));
+      id.KeepRange(0, id.IndexOf('/'));
       GetMetadata(id.M(), metadata);
-      path.S(id.M(), metadata.r());
+      path.Replace(id.M(), metadata.r());
     }
 
     private void UploadResource(string path, string mode) {
       // Resuming from a non-zero offset needs the session that was already started. Without it the
       // finish call would have no cursor to commit to.
-      if (rcv && rct > 0L && uploadSessionId.T() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
+      if (rcv && rct > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
       my();
       var tempFile = new TextBuffer();
@@ -1381,8 +1381,8 @@ namespace CloudStorage {
       var headers = new TextBuffer();
       var timeout = tt();
       try {
-        contentType.I(ig());
-        headers.I(GetOtherHeaders());
+        contentType.Set(ig());
+        headers.Set(GetOtherHeaders());
         mR();
         er("application/octet-stream");
         N = true;
@@ -1396,7 +1396,7 @@ namespace CloudStorage {
           BuildUploadArgs(path, mode, length, args);
           Jm("arg", args.M());
           a("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
-          uploadSessionId.n();
+          uploadSessionId.Clear();
         }
         else {
           BuildUploadArgs(path, mode, length, args);
@@ -1437,17 +1437,17 @@ namespace CloudStorage {
       // An empty session id means the first chunk opens the session. That chunk is sent without a
       // cursor argument, and its response is parsed to read session_id. Later chunks are appended
       // at offset rct.
-      var starting = (uploadSessionId.T() == 0);
+      var starting = (uploadSessionId.Length() == 0);
       if (!starting) {
         var args = new TextBuffer();
-        args.K("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.M(), rct);
+        args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.M(), rct);
         Jm("arg", args.M());
       }
       SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
       if (starting) {
         if (!PathExists("/json/session_id")) throw new ServiceException(600, "Failed to create upload session.");
 
-        uploadSessionId.I(NodeText());
+        uploadSessionId.Set(NodeText());
       }
       // The offset advances by the chunk length. For example, after chunks of 4096 and 4096 bytes
       // starting at 0, the next append is sent at offset 8192.
@@ -1455,8 +1455,8 @@ namespace CloudStorage {
     }
 
     private void BuildUrl(string url, TextBuffer result) {
-      result.I(url);
-      result.p();
+      result.Set(url);
+      result.Trim();
       if (skipQueryParameters) return;
 
       var index = 0;
@@ -1467,24 +1467,24 @@ namespace CloudStorage {
       }
       // Query parameters already in the URL are split out and re-added as parameters, so the query
       // string is rebuilt in one form along with the added header parameters.
-      var queryStart = result.eR('?');
+      var queryStart = result.IndexOf('?');
       if (queryStart > -1) {
         var parts = new StringList();
-        J(result.ef((queryStart + 1)), "&", parts);
-        result.T(0, queryStart);
+        J(result.SubstringFrom((queryStart + 1)), "&", parts);
+        result.KeepRange(0, queryStart);
         var name = new TextBuffer();
         var value = new TextBuffer();
         for (var part = 0; part < parts.x(); part++) {
-          name.I(parts.H(part));
-          var separator = name.eR('=');
+          name.Set(parts.H(part));
+          var separator = name.IndexOf('=');
           // A part with no "=" or with an empty value becomes a name with an empty value. A part
           // starting with "=" has no name and is dropped.
-          if (separator < 0 || !(separator < name.T() - 1)) {
-            value.n();
+          if (separator < 0 || !(separator < name.Length() - 1)) {
+            value.Clear();
           }
           else if (separator > 0) {
-            value.I(name.ef((separator + 1)));
-            name.T(0, separator);
+            value.Set(name.SubstringFrom((separator + 1)));
+            name.KeepRange(0, separator);
           }
           else continue;
 
@@ -1493,10 +1493,10 @@ namespace CloudStorage {
       }
       for (var parameter = 0; parameter < rda.Count; parameter++) {
         var pair = (NameValuePair)rda[parameter];
-        result.K((parameter > 0 ? '&' : '?'));
-        result.eK(pair.b());
-        result.K('=');
-        result.eK(pair.n());
+        result.Append((parameter > 0 ? '&' : '?'));
+        result.AppendUrlEncoded(pair.b());
+        result.Append('=');
+        result.AppendUrlEncoded(pair.n());
       }
     }
 
@@ -1505,7 +1505,7 @@ namespace CloudStorage {
 
       // The token is attached only when no explicit request body value is set. An automatic
       // refresh happens before the token is read.
-      if (oauth.HasAccessToken() && !omitAuthorization && requestBody.T() == 0) {
+      if (oauth.HasAccessToken() && !omitAuthorization && requestBody.Length() == 0) {
         if (oauth.IsAutomaticRefresh()) oauth.FetchAccessToken(false);
 
         base.SetRequestBody(oauth.GetAccessToken());
@@ -1517,11 +1517,11 @@ namespace CloudStorage {
         // The authorization and content type are emptied for this request only and put back in
         // finally. Only non-empty saved values are restored.
         if (omitAuthorization) {
-          savedBody.I(base.GetRequestBody());
+          savedBody.Set(base.GetRequestBody());
           base.SetRequestBody("");
         }
         if (omitContentType) {
-          savedContentType.I(ig());
+          savedContentType.Set(ig());
           er("");
         }
         BuildUrl(url, fullUrl);
@@ -1530,10 +1530,10 @@ namespace CloudStorage {
         D(method, parseResponse);
       }
       finally {
-        if (savedBody.T() > 0) {
+        if (savedBody.Length() > 0) {
           base.SetRequestBody(savedBody.M());
         }
-        if (savedContentType.T() > 0) {
+        if (savedContentType.Length() > 0) {
           er(savedContentType.M());
         }
         // Request state is reset after each call unless N is set. LoadAccountAndSpace and
@@ -1560,21 +1560,21 @@ namespace CloudStorage {
         base.ContentWriter.I(response.M());
         base.ContentWriter.jI();
         base.ContentWriter.M("/json/error/.tag");
-        message.K("Server Error [%s]", NodeText());
+        message.Format("Server Error [%s]", NodeText());
         if (PathExists("/json/user_message")) {
-          message.M(": %s", NodeText());
+          message.AppendFormat(": %s", NodeText());
         }
         else if (PathExists("/json/error_summary")) {
-          message.M(": %s", NodeText());
-          message.ed('.');
+          message.AppendFormat(": %s", NodeText());
+          message.Append('.');
         }
       }
       catch (System.Exception) {
-        message.J(response.S());
+        message.Append(response.GetText());
       }
       // Token errors get code 603 so that callers can tell them apart from other server errors,
       // which use 600.
-      if (message.et("invalid_access_token") || message.et("expired_access_token")) {
+      if (message.Contains("invalid_access_token") || message.Contains("expired_access_token")) {
         throw new ServiceException(603, message.M());
       }
       throw new ServiceException(600, message.M());

@@ -35,12 +35,12 @@ namespace CloudStorage {
 			replication = 0;
 			this.length = 0L;
 			fileType = 0;
-			group.n();
-			pathSuffix.n();
-			owner.n();
-			path.n();
-			permission.n();
-			symlink.n();
+			group.Clear();
+			pathSuffix.Clear();
+			owner.Clear();
+			path.Clear();
+			permission.Clear();
+			symlink.Clear();
 		}
 		#endregion
 		#region Properties
@@ -51,28 +51,28 @@ namespace CloudStorage {
 		public long GetChildrenNum() { return childrenNum; }
 		public void SetChildrenNum(long value) { childrenNum = value; }
 		public string GetGroup() { return group.M(); }
-		public void SetGroup(string value) { group.I(value); }
+		public void SetGroup(string value) { group.Set(value); }
 		public long GetModificationTime() { return modificationTime; }
 		public void SetModificationTime(long value) { modificationTime = value; }
 		public string GetPathSuffix() { return pathSuffix.M(); }
-		public void SetPathSuffix(string value) { pathSuffix.I(value); }
+		public void SetPathSuffix(string value) { pathSuffix.Set(value); }
 		public string GetOwner() { return owner.M(); }
-		public void SetOwner(string value) { owner.I(value); }
+		public void SetOwner(string value) { owner.Set(value); }
 		public string GetPath() { return path.M(); }
-		public void SetPath(string value) { path.I(value); }
+		public void SetPath(string value) { path.Set(value); }
 		internal void ApplyPathSuffix(string prefix) {
-			if (this.pathSuffix.T() == 0) return;
-			path.I(prefix);
-			path.v(this.pathSuffix.M());
+			if (this.pathSuffix.Length() == 0) return;
+			path.Set(prefix);
+			path.Append(this.pathSuffix.M());
 		}
 		public string GetPermission() { return permission.M(); }
-		public void SetPermission(string value) { permission.I(value); }
+		public void SetPermission(string value) { permission.Set(value); }
 		public int GetReplication() { return replication; }
 		public void SetReplication(int value) { replication = value; }
 		public long GetLength() { return this.length; }
 		public void SetLength(long value) { this.length = value; }
 		public string GetSymlink() { return symlink.M(); }
-		public void SetSymlink(string value) { symlink.I(value); }
+		public void SetSymlink(string value) { symlink.Set(value); }
 		public int GetFileType() { return fileType; }
 		public void SetFileType(int value) { fileType = value; }
 		#endregion

@@ -15,27 +15,21 @@ namespace CloudStorage {
 
 		// ---- read ----
 		public string M() { return sb.ToString(); }
-		public string S() { return sb.ToString(); }
 		public string GetText() { return sb.ToString(); }
 		public string getValue() { return sb.ToString(); }
 		public string ToText() { return sb.ToString(); }
 		public int Length() { return sb.Length; }
-		public int T() { return sb.Length; }
 		public int GetLength() { return sb.Length; }
 		public int getLength() { return sb.Length; }
 		public char CharAt(int index) { return sb[index]; }
-		public char eI(int index) { return sb[index]; }
-		public string ef(int start) { return SubstringFrom(start); }
 		public string SubstringFrom(int start) { return start >= sb.Length ? "" : sb.ToString(start, sb.Length - start); }
 		public string Substring(int start) { return SubstringFrom(start); }
 		public string Substring(int start, int length) {
 			start = Math.Max(0, Math.Min(start, sb.Length));
 			return sb.ToString(start, Math.Max(0, Math.Min(length, sb.Length - start)));
 		}
-		public long D() { return TextFormat.ParseLong(sb.ToString()); }
-		public long ToLong() { return D(); }
-		public int ToInt() { return (int)D(); }
-		public int e() { return (int)D(); }
+		public long ToLong() { return TextFormat.ParseLong(sb.ToString()); }
+		public int ToInt() { return (int)ToLong(); }
 		/// <summary>The text's bytes: one byte a char (the form Base64Decode leaves), UTF-8 when a char is wider.</summary>
 		public byte[] ToByteArray() { string s = sb.ToString(); foreach (char c in s) if (c > 0xFF) return Encoding.UTF8.GetBytes(s); return TextFormat.RawBytes(s); }
 		/// <summary>The text trimmed, as sent.</summary>
@@ -47,7 +41,6 @@ namespace CloudStorage {
 		public void Set(string text, int count) { jI(text, count); }
 		public void setValue(string text) { Set(text); }
 		public void SetCString(string text) { Set(text == null ? "" : text.Split('\0')[0]); }
-		public void I(string text) { Set(text); }
 		public void eG(TextBuffer other) { Set(other == null ? "" : other.M()); }
 		/// <summary>Sets the text to UTF-8 bytes decoded, or, when they are not UTF-8 (a binary key), one char a byte.</summary>
 		public void SetBytes(byte[] data) {
@@ -62,10 +55,10 @@ namespace CloudStorage {
 		public void MakeString() { int nul = sb.ToString().IndexOf('\0'); if (nul >= 0) sb.Length = nul; }
 		/// <summary>Sets the text to raw chars (bytes) read as UTF-8.</summary>
 		public void p(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
+		/// <summary>Sets the text to the formatted string (callers build each path afresh with it).</summary>
 		public void Format(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		public void Clear() { sb.Clear(); }
 		public void clear() { sb.Clear(); }
-		public void n() { sb.Clear(); }
 		/// <summary>Base64-decodes the text in place, one char a byte (a key stays binary).</summary>
 		public void a() { Base64Decode(); }
 		public void Base64Decode() { byte[] d = Convert.FromBase64String(sb.ToString().Trim()); Set(TextFormat.Raw(d, 0, d.Length)); }
@@ -77,30 +70,18 @@ namespace CloudStorage {
 		/// <summary>Appends the first count chars of text.</summary>
 		public void Append(string text, int count) { sb.Append(text ?? "", 0, Math.Min(count, (text ?? "").Length)); }
 		public void Append(byte[] data) { if (data != null) sb.Append(TextFormat.Raw(data, 0, data.Length)); }
-		public void e(string text) { sb.Append(text); }
 		public void append(string text) { sb.Append(text); }
 		public void append(object value) { sb.Append(value); }
-		public void v(string text) { sb.Append(text); }
-		public void J(string text) { sb.Append(text); }
-		public void K(char c) { sb.Append(c); }
-		public void ed(char c) { sb.Append(c); }
 		public void AppendChar(char c) { sb.Append(c); }
 		public void AppendInt(int value) { sb.Append(value); }
-		public void Y(long value) { sb.Append(value); }
 		public void AppendLong(long value) { sb.Append(value); }
 		public void AppendNumber(long value) { sb.Append(value); }
-		public void W(long value) { sb.Append(value); }
-		public void o(long value) { sb.Append(value); }
 		public void AppendBytes(byte[] data, int count) { sb.Append(TextFormat.Raw(data, 0, count)); }
 		public void AppendRange(string text, int start, int count) { sb.Append(text, start, count); }
 		public void AppendRange(string text, int start) { sb.Append(text, start, text.Length - start); }
 		public void AppendEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
-		public void eK(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
-		/// <summary>Sets the text to the formatted string (callers build each path afresh with it).</summary>
-		public void K(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
-		public void M(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		/// <summary>Appends uri with each char percent-encoded where encode[c] is true (chars below 128), and suffix.</summary>
 		public void FormatUri(string uri, bool[] encode, string suffix) {
 			foreach (byte b in Encoding.UTF8.GetBytes(uri ?? "")) {
@@ -115,29 +96,21 @@ namespace CloudStorage {
 		public int IndexOf(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal); }
 		public int IndexOf(string text, int start) { return start > sb.Length ? -1 : sb.ToString().IndexOf(text, start, StringComparison.Ordinal); }
 		public int IndexOfChar(char c) { return IndexOf(c); }
-		public int eR(char c) { return IndexOf(c); }
 		public int LastIndexOf(char c) { return sb.ToString().LastIndexOf(c); }
 		public int LastIndexOf(string text) { return sb.ToString().LastIndexOf(text, StringComparison.Ordinal); }
-		public int eY(char c) { return LastIndexOf(c); }
 		public bool Contains(string text) { return IndexOf(text) >= 0; }
 		public bool contains(string text) { return Contains(text); }
-		public bool et(string text) { return Contains(text); }
 		public bool StartsWith(string prefix) { return sb.ToString().StartsWith(prefix, StringComparison.Ordinal); }
 		public bool startsWith(string prefix) { return StartsWith(prefix); }
-		public bool eL(string prefix) { return StartsWith(prefix); }
 		public bool EndsWith(string suffix) { return sb.ToString().EndsWith(suffix, StringComparison.Ordinal); }
 		public bool endsWith(string suffix) { return EndsWith(suffix); }
-		public bool ee(string suffix) { return EndsWith(suffix); }
-		public bool ev(string text) { return sb.ToString() == text; }
 		public bool EqualsText(string text) { return sb.ToString() == text; }
 		public bool equalsText(string text) { return EqualsText(text); }
 		public bool EqualsIgnoreCase(string text) { return string.Equals(sb.ToString(), text, StringComparison.OrdinalIgnoreCase); }
-		public bool Z(string text) { return EqualsIgnoreCase(text); }
 		public bool Is(string text) { return EqualsIgnoreCase(text); }
 
 		// ---- change in place ----
 		public void C(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
-		public void ep(int count) { C(count); }
 		public void RemoveStart(int count) { C(count); }
 		public void Skip(int count) { C(count); }
 		public void KeepFrom(int start) { C(start); }
@@ -149,24 +122,18 @@ namespace CloudStorage {
 			Set(s.Substring(start, end - start));
 		}
 		public void Keep(int start, int end) { KeepRange(start, end); }
-		public void T(int start, int end) { KeepRange(start, end); }
 		public void SetRange(int start, int end) { KeepRange(start, end); }
 		/// <summary>Moves the start to position start: the chars before it are dropped (AuthSigner strips scheme and host so).</summary>
 		public void SetPos(int start) { if (start > 0) C(start); }
 		public void Trim() { Set(sb.ToString().Trim()); }
 		public void TrimSpaces() { Set(sb.ToString().Trim(' ')); }
 		public void TrimChar(char c) { Set(sb.ToString().Trim(c)); }
-		public void l() { Trim(); }
-		public void g() { Trim(); }
-		public void p() { Trim(); }
 		public void ToLower() { Set(sb.ToString().ToLowerInvariant()); }
 		public void ToLowerCase() { ToLower(); }
-		public void o() { ToLower(); }
 		/// <summary>URL-decodes the text in place.</summary>
-		public void W() { Set(TextFormat.UrlDecode(sb.ToString())); }
+		public void UrlDecode() { Set(TextFormat.UrlDecode(sb.ToString())); }
+		/// <summary>Replaces every occurrence (callers turn "%2F" back into "/", "\\" into "/").</summary>
 		public void Replace(string oldText, string newText) { if (!string.IsNullOrEmpty(oldText)) sb.Replace(oldText, newText ?? ""); }
 		public void replace(string oldText, string newText) { Replace(oldText, newText); }
-		/// <summary>Replaces every occurrence (callers turn "%2F" back into "/", "\\" into "/").</summary>
-		public void S(string oldText, string newText) { Replace(oldText, newText); }
 	}
 }

@@ -2519,13 +2519,13 @@ namespace CloudStorage
             {
                 if (text[idx] < 128)
                 {
-                    result.K(text[idx]);
+                    result.Append(text[idx]);
                 }
             }
 
             int handled, basicCount;
-            handled = basicCount = result.T();
-            if (basicCount > 0) result.K('-');
+            handled = basicCount = result.Length();
+            if (basicCount > 0) result.Append('-');
 
             int delta = 0;
             while (handled < text.Length)
@@ -2554,10 +2554,10 @@ namespace CloudStorage
                             {
                                 break;
                             }
-                            result.K(EncodeDigit(t + (q - t) % (36 - t)));
+                            result.Append(EncodeDigit(t + (q - t) % (36 - t)));
                             q = (q - t) / (36 - t);
                         }
-                        result.K(EncodeDigit(q));
+                        result.Append(EncodeDigit(q));
                         bias = Adapt(delta, handled + 1, handled == basicCount);
                         delta = 0;
                         handled++;

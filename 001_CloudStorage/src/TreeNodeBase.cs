@@ -17,7 +17,7 @@ namespace CloudStorage {
 		private void InitializeWriters() {
 			ResetHeaderWriter();
 			ResetContentWriter();
-			buffer.n();
+			buffer.Clear();
 		}
 
 		public ObjectList ChildNodes() {
@@ -91,8 +91,8 @@ namespace CloudStorage {
 		}
 
 		protected internal bool IsJsonContent() {
-			buffer.I(iu());
-			return buffer.et("application/json");
+			buffer.Set(iu());
+			return buffer.Contains("application/json");
 		}
 
 		/// <summary>
@@ -102,7 +102,7 @@ namespace CloudStorage {
 		protected internal override void PV(TextBuffer content)
 		{
 			this.ResetContentWriter();
-			if (content.T() == 0) return;
+			if (content.Length() == 0) return;
 			ContentWriter.I(content.M());
 			ContentWriter.jI();
 			ContentWriter.M("/json");
@@ -197,13 +197,13 @@ namespace CloudStorage {
 		}
 
 		internal int ReadInt() {
-			buffer.I(NodeText());
-			return buffer.e();
+			buffer.Set(NodeText());
+			return buffer.ToInt();
 		}
 
 		internal long ReadLong() {
-			buffer.I(NodeText());
-			return buffer.D();
+			buffer.Set(NodeText());
+			return buffer.ToLong();
 		}
 
 		internal bool IsNull() {
@@ -242,7 +242,7 @@ namespace CloudStorage {
 			string savedPath = ContentWriter.p();
 			if (!PathExists(path) || skipNull && IsNull()) return false;
 			else {
-				value.I(ContentWriter.n());
+				value.Set(ContentWriter.n());
 				ContentWriter.M(savedPath);
 				return true;
 			}

@@ -30,12 +30,12 @@ namespace CloudStorage {
 			readLength = -1L;
 			recursiveDelete = true;
 			QM(3);
-			this.createPermission.n();
+			this.createPermission.Clear();
 			contentSummary.Reset(); // GetContentSummary results
-			delegationToken.n();
-			password.n();
-			baseUrl.n();
-			this.userName.n();
+			delegationToken.Clear();
+			password.Clear();
+			baseUrl.Clear();
+			this.userName.Clear();
 			fileData.q();
 			customParams.Clear();
 			fileStatuses.Clear();
@@ -44,8 +44,8 @@ namespace CloudStorage {
 		#region Properties
 		public string ChildNodes() { return delegationToken.M(); }
 		public void SetDelegationToken(string value) {
-			if (!delegationToken.Z(value)) {
-				delegationToken.I(value);
+			if (!delegationToken.EqualsIgnoreCase(value)) {
+				delegationToken.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -60,8 +60,8 @@ namespace CloudStorage {
 		public ContentSummary2 NodePath() { return contentSummary; }
 		public string ChildCount() { return password.M(); }
 		public void SetPassword(string value) {
-			if (!password.Z(value)) {
-				password.I(value);
+			if (!password.EqualsIgnoreCase(value)) {
+				password.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -75,19 +75,19 @@ namespace CloudStorage {
 		public ObjectList GetFileStatuses() { return fileStatuses; }
 		public string SubTree() { return baseUrl.M(); }
 		public void SetBasePath(string value) {
-			baseUrl.I(value);
-			if (baseUrl.T() > 0) {
-				if (baseUrl.ee("/")) {
-					baseUrl.T(0, baseUrl.T() - 1);
+			baseUrl.Set(value);
+			if (baseUrl.Length() > 0) {
+				if (baseUrl.EndsWith("/")) {
+					baseUrl.KeepRange(0, baseUrl.Length() - 1);
 				}
-				if (!baseUrl.et("")) baseUrl.v(""); // Remove any query-string.
+				if (!baseUrl.Contains("")) baseUrl.Append(""); // Remove any query-string.
 			}
 		}
 		public string GetUserName() { return this.userName.M(); }
 
 		public void SetUserName(string value) {
-			if (!this.userName.Z(value)) {
-				this.userName.I(value);
+			if (!this.userName.EqualsIgnoreCase(value)) {
+				this.userName.Set(value);
 				ApplyAuthMechanism();
 			}
 		}
@@ -100,7 +100,7 @@ namespace CloudStorage {
 		protected override internal string GetOrSetProperty(ConfigLine line) {
 			if (line.l("CreatePermission")) {
 				if (line.p()) return this.createPermission.M();
-				this.createPermission.I(line.e());
+				this.createPermission.Set(line.e());
 			}
 			else if (line.l("HomeDir") && line.p()) {
 				this.GetHomeDirectory(rdf);
@@ -172,15 +172,15 @@ namespace CloudStorage {
 			TextBuffer target = new TextBuffer();
 			StringList sources = new StringList();
 			if (Y("/", targetPath, 1) != 0) {
-				target.K('/');
+				target.Append('/');
 			}
-			target.v(targetPath);
+			target.Append(targetPath);
 			g(sourcePaths, ",", sources, true, false, true);
 			if (sources.x() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
 			for (int i = 0; i < sources.x(); i++) {
 				if (Y("/", sources.H(i), 1) != 0) {
-					rdf.I("/");
-					rdf.v(sources.H(i));
+					rdf.Set("/");
+					rdf.Append(sources.H(i));
 					sources.q(i, rdf.M());
 				}
 			}
@@ -275,21 +275,21 @@ namespace CloudStorage {
 		}
 		private void BuildUrl(string op, string path, TextBuffer url) {
 			TextBuffer encodedPath = new TextBuffer();
-			encodedPath.I(path);
-			url.I(baseUrl.M());
-			if (Y("/", path, 1) != 0) url.K('/');
-			url.eK(encodedPath.M());
-			url.S("%2F", "/");
+			encodedPath.Set(path);
+			url.Set(baseUrl.M());
+			if (Y("/", path, 1) != 0) url.Append('/');
+			url.AppendUrlEncoded(encodedPath.M());
+			url.Replace("%2F", "/");
 			Jm("op", op);
 		}
 		private void NormalizePath(string path, TextBuffer result) {
-			result.n();
+			result.Clear();
 			if (Y("/", path, 1) != 0) {
-				result.K('/');
+				result.Append('/');
 			}
-			result.v(path);
-			if (result.T() > 1 && result.ee("/")) {
-				result.T(0, result.T() - 1);
+			result.Append(path);
+			if (result.Length() > 1 && result.EndsWith("/")) {
+				result.KeepRange(0, result.Length() - 1);
 			}
 		}
 		private void ReadFile(string filePath) {
@@ -329,7 +329,7 @@ namespace CloudStorage {
 			BuildUrl("GETHOMEDIRECTORY", "", url);
 			a(url.M(), 1, ""); // GET
 			this.SetPath("/json/Path");
-			result.I(NodeText());
+			result.Set(NodeText());
 		}
 		protected internal void FetchFileStatus(string path, FileStatus2 status) {
 			TextBuffer normalized = new TextBuffer();
@@ -340,7 +340,7 @@ namespace CloudStorage {
 			this.ParseFileStatus("/json/FileStatus", status);
 			status.SetPath(normalized.M());
 			int slash;
-			if (normalized.T() > 1 && (slash = normalized.eY('/')) > -1) {
+			if (normalized.Length() > 1 && (slash = normalized.LastIndexOf('/')) > -1) {
 				normalized.C(slash + 1);
 				status.SetPathSuffix(normalized.M());
 			}
@@ -369,7 +369,7 @@ namespace CloudStorage {
 				for (int i = 1; i <= count; i++) {
 					TextBuffer typeName = new TextBuffer();
 					this.AppendIndex("/json/ContentSummary/typeQuota", i);
-					typeName.I(NodeText());
+					typeName.Set(NodeText());
 					AppendIndexed("/json/ContentSummary/typeQuota", i, "/quota");
 					long quota = ReadLong();
 					AppendIndexed("/json/ContentSummary/typeQuota", i, "/consumed");
@@ -381,18 +381,18 @@ namespace CloudStorage {
 		private void ParseFileStatuses(string path) {
 			TextBuffer prefix = new TextBuffer();
 			if (Y("/", path, 1) != 0) {
-				prefix.K('/');
+				prefix.Append('/');
 			}
-			prefix.v(path);
-			if (!prefix.ee("/")) {
-				prefix.K('/');
+			prefix.Append(path);
+			if (!prefix.EndsWith("/")) {
+				prefix.Append('/');
 			}
 			TextBuffer node = new TextBuffer();
 			this.SetPath("/json/FileStatuses/FileStatus");
 			int count = base.ChildCount();
 			for (int i = 1; i <= count; i++) {
 				FileStatus2 status = new FileStatus2();
-				node.K("/json/FileStatuses/FileStatus/[%d]", new object[] {
+				node.Format("/json/FileStatuses/FileStatus/[%d]", new object[] {
 					i
 				});
 				this.ParseFileStatus(node.M(), status);
@@ -419,7 +419,7 @@ namespace CloudStorage {
 			}
 			if (this.PathExistsWithSuffix(node, "/pathSuffix")) {
 				TextBuffer suffix = new TextBuffer();
-				suffix.I(NodeText());
+				suffix.Set(NodeText());
 				status.SetPathSuffix(suffix.M());
 			}
 			if (this.PathExistsWithSuffix(node, "/owner")) {
@@ -459,7 +459,7 @@ namespace CloudStorage {
 			}
 			Jm("noredirect", "true");
 			a(location.M(), method, "");
-			if (!TryGetValue("/json/Location", location) || location.T() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
+			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
 		private void UploadFile(string path, bool append, bool allowTempFile) {
 			this.my();
@@ -533,43 +533,43 @@ namespace CloudStorage {
 			}
 		}
 		private void BuildRequestUrl(string url, TextBuffer result) {
-			result.I(url);
-			result.p();
+			result.Set(url);
+			result.Trim();
 			if (this.redirected) return; // Redirected to DataNode URL, rather than NameNode.
-			if (authMechanism == 1 && this.userName.T() > 0) {
+			if (authMechanism == 1 && this.userName.Length() > 0) {
 				this.Jm("user.name", this.userName.M());
 			}
 			this.AddCustomParams(false);
-			int queryStart = result.eR('?');
+			int queryStart = result.IndexOf('?');
 			if (queryStart > -1) {
 				StringList pairs;
 				pairs = new StringList();
-				J(result.ef(queryStart + 1), "&", pairs);
-				result.T(0, queryStart);
+				J(result.SubstringFrom(queryStart + 1), "&", pairs);
+				result.KeepRange(0, queryStart);
 				TextBuffer name = new TextBuffer();
 				TextBuffer value = new TextBuffer();
 				int i = 0;
 				while (i < pairs.x()) {
-					name.I(pairs.H(i));
-					int separator = name.eR('=');
-					if (separator >= 0 && separator < name.T() - 1) {
+					name.Set(pairs.H(i));
+					int separator = name.IndexOf('=');
+					if (separator >= 0 && separator < name.Length() - 1) {
 						if (separator == 0) {
 							i++;
 							continue;
 						}
-						value.I(name.ef(separator + 1));
-						name.T(0, separator);
-					} else value.n();
+						value.Set(name.SubstringFrom(separator + 1));
+						name.KeepRange(0, separator);
+					} else value.Clear();
 					Jm(name.M(), value.M());
 					i++;
 				}
 			}
 			for (int j = 0; j < rda.Count; j++) {
 				NameValuePair param = (NameValuePair) rda[j];
-				result.K(j > 0 ? '&' : '?');
-				result.eK(param.b());
-				result.K('=');
-				result.eK(param.n());
+				result.Append(j > 0 ? '&' : '?');
+				result.AppendUrlEncoded(param.b());
+				result.Append('=');
+				result.AppendUrlEncoded(param.n());
 			}
 		}
 		protected internal override void WriteBody(string url, int method, byte[] data, int length, bool finish) {
@@ -600,18 +600,18 @@ namespace CloudStorage {
 				ContentWriter.I(response.M());
 				ContentWriter.jI();
 				ContentWriter.M("/json/RemoteException/exception");
-				message.K("Server Error [%s]", new Object[] {
+				message.Format("Server Error [%s]", new Object[] {
 					NodeText()
 				});
 				if (base.PathExists("/json/RemoteException/message")) {
-					message.v(": ");
-					message.v(NodeText());
+					message.Append(": ");
+					message.Append(NodeText());
 				}
 			}
 			catch (System.Exception) {
-				message.J(response.S());
+				message.Append(response.GetText());
 			}
-			if (message.et("SecurityException") || message.et("AccessControlException")) {
+			if (message.Contains("SecurityException") || message.Contains("AccessControlException")) {
 				throw new ServiceException(603, message.M());
 			}
 			throw new ServiceException(600, message.M());
