@@ -18,7 +18,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     private void BuildRequestUrl(string url, global::CloudStorage.TextBuffer2 buffer)
     {
           buffer.Set(url);
-          buffer.I();
+          buffer.Trim();
           int queryStart;
           // Each entry of headers2 is also passed to jR before the address is built.
           for (int headerIndex = 0; headerIndex < headers2.Count; headerIndex++) {
@@ -26,28 +26,28 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               jR(header.x(), header.I());
           }
 
-          queryStart = buffer.eM('?');
+          queryStart = buffer.IndexOf('?');
           if (queryStart > -1) {
               global::CloudStorage.StringList2 pairs = new global::CloudStorage.StringList2();
-              a(buffer.ek(queryStart + 1), "&", pairs);
+              a(buffer.SubstringFrom(queryStart + 1), "&", pairs);
               // Cuts the buffer back to the part before '?'. The old query pairs were saved above
               // and are written again, with the other parameters, by the loop below.
-              buffer.n(0, queryStart);
+              buffer.KeepRange(0, queryStart);
 
               global::CloudStorage.TextBuffer2 name = new global::CloudStorage.TextBuffer2();
               global::CloudStorage.TextBuffer2 value = new global::CloudStorage.TextBuffer2();
 
               for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
                   name.Set(pairs.U(pairIndex));
-                  int separator = name.eM('=');
+                  int separator = name.IndexOf('=');
                   // A pair without '=' gets an empty value, and a pair whose value follows a
                   // leading '=' (an empty name) is dropped rather than added with no name.
                   if (separator < 0 || !(separator < name.Length()-1)) {
                       value.Clear();
                   }
                   else if (separator > 0) {
-                      value.Set(name.ek(separator + 1));
-                      name.n(0, separator);
+                      value.Set(name.SubstringFrom(separator + 1));
+                      name.KeepRange(0, separator);
                   }
                   else {
                       continue;
@@ -63,9 +63,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               // The first parameter opens the query with '?', and every later one is joined with
               // '&'.
               buffer.Append(paramIndex > 0 ? '&' : '?');
-              buffer.eO(param.x());
+              buffer.AppendUrlEncoded(param.x());
               buffer.Append('=');
-              buffer.eO(param.I());
+              buffer.AppendUrlEncoded(param.I());
           }
     }
 
@@ -87,19 +87,19 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       while (lines.o()) {
         line.Set(lines.e());
 
-        int colon = line.eM(':');
+        int colon = line.IndexOf(':');
         if (colon >= 0) {
           header = new global::CloudStorage.Header();
           header.C(line.GetText(), colon);
 
-          line.eX(colon + 1);
-          line.x();
+          line.RemoveStart(colon + 1);
+          line.Trim();
 
           header.e(line.GetText());
           ico.Add(header);
         }
         else if (header != null) {
-          line.x();
+          line.Trim();
 
           header.l(" ");
           header.l(line.GetText());

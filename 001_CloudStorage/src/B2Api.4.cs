@@ -122,9 +122,9 @@ namespace CloudStorage
             // file name.
             request.Set(cwo.GetText());
             request.Append("/file/");
-            request.eO(BucketName);
+            request.AppendUrlEncoded(BucketName);
             request.Append('/');
-            request.eO(FileName);
+            request.AppendUrlEncoded(FileName);
             // A configured download token takes priority over the account token for this request.
             if(cwn.Length() > 0) P = 1;
             await a(request.GetText(), (cwn.Length() > 0) ? cwn.GetText() : cxf.GetText());

@@ -69,7 +69,7 @@ namespace CloudStorage {
    // ifRevisionIs is sent only when a revision is set, so the update applies only to that bucket
    // revision.
    if(cwr.Length()>0) {
-    await ((ClientBase)this).m("ifRevisionIs",cwr.a());
+    await ((ClientBase)this).m("ifRevisionIs",cwr.ToLong());
    }
    await dud.LE();
    await T(request.GetText(),2,dud.r());

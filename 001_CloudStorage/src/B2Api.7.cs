@@ -72,7 +72,7 @@ namespace CloudStorage
                 due.p(response.GetText());
                 await due.LP();
                 due.C("/json/code");
-                log.I("Server Error [%s]", new object[1]
+                log.Format("Server Error [%s]", new object[1]
                 {
                     I()
                 });

@@ -137,7 +137,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetBucketId(String value) {
 		// The comparison runs against the stored id before it is overwritten. Once raised,
 		// isInconsistent stays true until Reset, the only place in this class that lowers it.
-		if (bucketId.Length() > 0 && !bucketId.Z(value)) isInconsistent = true;
+		if (bucketId.Length() > 0 && !bucketId.EqualsIgnoreCase(value)) isInconsistent = true;
 		bucketId.Set(value);
 	}
 	public String GetBucketName() {
@@ -146,7 +146,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetBucketName(String value) {
 		// Same rule as SetBucketId, applied to the bucket name. Both setters share the one
 		// isInconsistent flag.
-		if (bucketName.Length() > 0 && !bucketName.Z(value)) isInconsistent = true;
+		if (bucketName.Length() > 0 && !bucketName.EqualsIgnoreCase(value)) isInconsistent = true;
 		bucketName.Set(value);
 	}
 	public ObjectList2 GetFiles() {
@@ -260,7 +260,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public String GetResumableUploadState() {
 		if (resumablePartNumber <= 0 || resumableUploadId.Length() == 0) return "";
 		else {
-			ExtraBuffer.eG(resumableUploadId);
+			ExtraBuffer.CopyFrom(resumableUploadId);
 			ExtraBuffer.Append("<#[|]#>");
 			ExtraBuffer.AppendInt(resumablePartNumber);
 			// Hash and file name are written together or not at all, so the result always has two

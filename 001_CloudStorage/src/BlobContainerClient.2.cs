@@ -436,14 +436,14 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     if (base.W(this.GetEtagCondition()) > 0) {
       TextBuffer2 signature = new TextBuffer2();
       signature.Set(this.GetEtagCondition());
-      int pos = signature.eM('?');
+      int pos = signature.IndexOf('?');
       // A signature that contains '?' is cut at the character after it, so only its query part is
       // appended.
       if (pos > -1) {
-        signature.C(pos + 1);
+        signature.RemoveStart(pos + 1);
       }
 
-      pos = url.eM('?');
+      pos = url.IndexOf('?');
       // The url gets '?' if it has no query yet, and '&' otherwise. For example, "/c/b" becomes
       // "/c/b?sv=..." and "/c/b?comp=copy" becomes "/c/b?comp=copy&sv=...".
       url.Append(pos == -1 ? "?" : "&");
@@ -458,27 +458,27 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void BuildQueryString(string url, TextBuffer2 result)
   {
     result.Set(url);
-    result.x();
+    result.Trim();
 
-    int queryStart = result.eM('?');
+    int queryStart = result.IndexOf('?');
     if (queryStart > -1) {
       StringList2 pairs = new StringList2();
-      ParseValues(result.ek(queryStart + 1), "&", pairs);
+      ParseValues(result.SubstringFrom(queryStart + 1), "&", pairs);
       // The query is cut from result before the rebuild, so no second '?' is written.
-      result.n(0, queryStart);
+      result.KeepRange(0, queryStart);
 
       TextBuffer2 name = new TextBuffer2();
       TextBuffer2 value = new TextBuffer2();
       for (int index = 0; index < pairs.U(); index++) {
         name.Set(pairs.U(index));
-        int eq = name.eM('=');
+        int eq = name.IndexOf('=');
         // A pair with no '=' or nothing after it is added with an empty value.
         if (eq < 0 || eq >= name.Length() - 1) {
           value.Clear();
         } else if (eq > 0) {
-          value.Set(name.ek(eq + 1));
-          value.T();
-          name.n(0, eq);
+          value.Set(name.SubstringFrom(eq + 1));
+          value.UrlDecode();
+          name.KeepRange(0, eq);
         } else {
           // A pair whose name is empty, such as "=x", is dropped.
           continue;
@@ -491,9 +491,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       QueryParam param = (QueryParam)AdditionalHeaders[index];
       // The first parameter opens the query with '?', and the rest are joined with '&'.
       result.Append(index > 0 ? '&' : '?');
-      result.eO(param.x());
+      result.AppendUrlEncoded(param.x());
       result.Append('=');
-      result.eO(param.I());
+      result.AppendUrlEncoded(param.I());
     }
   }
 
@@ -513,16 +513,16 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     parser.M(true);
     while (parser.o()) {
       line.Set(parser.e());
-      int colon = line.eM(':');
+      int colon = line.IndexOf(':');
       if (colon >= 0) {
         header = new Header();
         header.C(line.GetText(), colon);
-        line.eX(colon + 1);
-        line.x();
+        line.RemoveStart(colon + 1);
+        line.Trim();
         header.e(line.GetText());
         ico.Add(header);
       } else if (header != null) {
-        line.x();
+        line.Trim();
         header.l(" ");
         header.l(line.GetText());
       }
@@ -585,7 +585,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     TextBuffer2 message = new TextBuffer2();
     // A formatting failure is ignored, so the message may hold only part of the text.
     try {
-      message.I("Server Error [%s]: ", new object[]{errorCode});
+      message.Format("Server Error [%s]: ", new object[]{errorCode});
       message.Append(this.LO(te()));
     } catch (Exception) {
     }

@@ -129,7 +129,7 @@ namespace CloudStorage{
 				AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 				// The pending request headers are moved aside so the properties lookup below runs
 				// without them, then put back afterwards.
-				request.eG(cmy);
+				request.CopyFrom(cmy);
 				cmy.Clear();
 				// A failed properties lookup is ignored, so the commit still goes ahead when the
 				// blob does not exist yet.
@@ -138,7 +138,7 @@ namespace CloudStorage{
 					pX(uploadOptions);
 				}catch(Exception){
 				}
-				cmy.eG(request);
+				cmy.CopyFrom(request);
 				// A blob that already exists must be a block blob; an empty tag means nothing was
 				// found and the check is skipped.
 				if(((CharsetHolder)(this)).W(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
@@ -210,7 +210,7 @@ namespace CloudStorage{
 			((TransferBase)(this)).AddRequestHeader("x-ms-page-write", "update");
 			// The range is inclusive at both ends, so a 1024-byte upload at offset 512 sends
 			// "bytes=512-1535".
-			ExtraBuffer.I("bytes=%lld-%lld", new object[]{writeOffset, writeOffset + length - 1});
+			ExtraBuffer.Format("bytes=%lld-%lld", new object[]{writeOffset, writeOffset + length - 1});
 			((TransferBase)(this)).AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
 			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());
 			AddRequestHeaderIfNotEmpty("If-Match", a.GetText());

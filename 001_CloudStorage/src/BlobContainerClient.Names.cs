@@ -376,7 +376,7 @@ namespace CloudStorage {
             if (state < 1) {
               if (state == 0) TakeResult();
               Owner.U("/Error/Code");
-              innerContext.I("Server Error [%s]", new object[] { Owner.I() });
+              innerContext.Format("Server Error [%s]", new object[] { Owner.I() });
               if (Suspend(Owner.T("/Error/Message"), 1)) return;
             }
             if (state < 2) {

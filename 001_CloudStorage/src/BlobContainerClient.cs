@@ -181,8 +181,8 @@ namespace CloudStorage {
     }
     public void SetBlobPath(string value) {
       blobPath.Set(value);
-      blobPath.r("/", "");
-      blobPath.Y();
+      blobPath.Replace("/", "");
+      blobPath.Trim();
     }
     public ObjectList2 GetTags() {
       return this.tags;
@@ -198,11 +198,11 @@ namespace CloudStorage {
     }
     public void SetEndpointSuffix(string value) {
       endpointSuffix.Set(value);
-      endpointSuffix.x();
+      endpointSuffix.Trim();
       if (endpointSuffix.Length() == 0) {
         endpointSuffix.Set(".core.windows.net");
       } else if (endpointSuffix.EndsWith("/")) {
-        endpointSuffix.n(0, endpointSuffix.Length() - 1);
+        endpointSuffix.KeepRange(0, endpointSuffix.Length() - 1);
       }
     }
     public string GetSnapshotId() {
@@ -295,7 +295,7 @@ namespace CloudStorage {
       for (int index = 0; index < metadata.Count; index++) {
         item = (HeaderEntry)metadata[index];
         name.Set(item.v());
-        if (!name.eQ("x-ms-meta-")) {
+        if (!name.StartsWith("x-ms-meta-")) {
           name.Set("x-ms-meta-");
           name.Append(item.v());
         }
@@ -501,9 +501,9 @@ namespace CloudStorage {
       for (int index = 0; index < headers.Count; index++) {
         MetadataEntry header = (MetadataEntry)headers[index];
         name.Set(header.J());
-        if (name.eQ("x-ms-meta-")) {
+        if (name.StartsWith("x-ms-meta-")) {
           // 10 is the length of "x-ms-meta-", the prefix tested on the line above.
-          name.C(10);
+          name.RemoveStart(10);
           HeaderEntry item = new HeaderEntry();
           item.K(name.GetText());
           item.r(header.p());

@@ -25,7 +25,7 @@ namespace CloudStorage {
             catch (System.Exception) {
                 // If formatting fails the raw number is written instead, so the caller always gets
                 // some text.
-                timestampBuffer.I(value);
+                timestampBuffer.Set(value);
             }
             return timestampBuffer.GetText();
         }
@@ -35,8 +35,8 @@ namespace CloudStorage {
             this.pathBuffer.Set(path);
             // Only one leading and one trailing slash are removed; for example "/a/b/" becomes
             // "a/b", while "//a" keeps one slash.
-            if (this.pathBuffer.eQ("/")) this.pathBuffer.C(1);
-            if (this.pathBuffer.EndsWith("/")) this.pathBuffer.n(0, this.pathBuffer.Length() - 1);
+            if (this.pathBuffer.StartsWith("/")) this.pathBuffer.RemoveStart(1);
+            if (this.pathBuffer.EndsWith("/")) this.pathBuffer.KeepRange(0, this.pathBuffer.Length() - 1);
             return this.pathBuffer.GetText();
         }
         
@@ -98,7 +98,7 @@ namespace CloudStorage {
                 for (int i = 0; i < l().Count; i++) {
                     entry = (BucketEntry) l()[i];
                     CacheBucketId(entry.b(), entry.p());
-                    if (bucketName.Z(entry.b())) {
+                    if (bucketName.EqualsIgnoreCase(entry.b())) {
                         resultBuffer.Set(entry.p());
                         found = true;
                         break;

@@ -328,7 +328,7 @@ namespace CloudStorage {
 					case 6: description.Set("Handshake Protocol: Hello Retry Request"); break;
 					case 4: description.Set("Handshake Protocol: New Session Ticket"); break;
 					case 8: description.Set("Handshake Protocol: Encrypted Extensions"); break;
-					default: description.I("Handshake Protocol: Unknown (%d)", new object[] { handshakeType }); break;
+					default: description.Format("Handshake Protocol: Unknown (%d)", new object[] { handshakeType }); break;
 				}
 			} else if (contentType == 20) {
 				description.Set("ChangeCipherSpecProtocol: ChangeCipherSpec");
@@ -337,16 +337,16 @@ namespace CloudStorage {
 			} else if (contentType == 23) {
 				description.Set("Application Data Protocol: Application Data");
 			} else {
-				description.I("Unknown SSL Content Type (%d)", new object[] { contentType });
+				description.Format("Unknown SSL Content Type (%d)", new object[] { contentType });
 			}
 			// The length shown is the raw length when one was passed and is non-empty, otherwise
 			// the plain length.
-			output.I("[TLS] %s %s (%d bytes)\r\n", new object[] { outgoing ? "Outgoing" : "Incoming", description.GetText(), (raw.Length != 0 ? raw.Length : plain.Length) });
+			output.Format("[TLS] %s %s (%d bytes)\r\n", new object[] { outgoing ? "Outgoing" : "Incoming", description.GetText(), (raw.Length != 0 ? raw.Length : plain.Length) });
 			if (encrypted != null) {
-				output.er(raw);
+				output.AppendHexDump(raw);
 				output.AppendFormat("\r\n-----Decrypted (%d bytes)-----\r\n", new object[] { plain.Length });
 			}
-			output.er(plain);
+			output.AppendHexDump(plain);
 			ReportSslStatus(output.GetText());
 		}
 

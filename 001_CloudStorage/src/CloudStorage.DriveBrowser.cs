@@ -405,7 +405,7 @@ namespace CloudStorage
 											// The group id goes in through eO, while the fixed
 											// text goes in through S and v. For example, id "g1"
 											// gives "/groups/" + eO("g1") + "/drives".
-											this.urlBuilder.eO(this.owner.eoc.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.eoc.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -417,7 +417,7 @@ namespace CloudStorage
 										if (this.owner.eon.Length() > 0)
 										{
 											this.urlBuilder.Set("/sites/");
-											this.urlBuilder.eO(this.owner.eon.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.eon.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -430,7 +430,7 @@ namespace CloudStorage
 										{
 											// The user id fills the %s placeholder, for example
 											// "u1" gives "/users/u1/drives".
-											this.urlBuilder.I("/users/%s/drives", new object[]
+											this.urlBuilder.Format("/users/%s/drives", new object[]
 											{
 												this.owner.eor.GetText()
 											});
@@ -778,7 +778,7 @@ namespace CloudStorage
 					{
 						this.owner.k.Set("completed");
 					}
-					if (this.owner.k.Z("completed"))
+					if (this.owner.k.EqualsIgnoreCase("completed"))
 					{
 						this.owner.O.Set("100.0");
 					}

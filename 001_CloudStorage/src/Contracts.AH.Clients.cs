@@ -29,9 +29,9 @@ namespace CloudStorage {
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				query.Append(query.GetText().IndexOf('?') < 0 ? '?' : '&');
-				query.eO(param.x());
+				query.AppendUrlEncoded(param.x());
 				query.Append('=');
-				query.eO(param.I());
+				query.AppendUrlEncoded(param.I());
 			}
 			return Task.FromResult(0);
 		}

@@ -75,7 +75,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           {
             if(eor.Length() > 0)
             {
-              buffer.I("/users/%s/drive/sharedWithMe", ((object)eor.GetText()));
+              buffer.Format("/users/%s/drive/sharedWithMe", ((object)eor.GetText()));
             }
             else
             { buffer.Set("/me/drive/sharedWithMe"); }
@@ -91,7 +91,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           {
             X("search", "", buffer);
             buffer.Append("(q='");
-            buffer.eO(searchText);
+            buffer.AppendUrlEncoded(searchText);
             buffer.Append("')");
             flagA = false;
           }
@@ -166,7 +166,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       for(index = 1;index<=count;index++)
       {
         item = new SessionInfo();
-        requestBuilder.I("/json/value/[%d]", ((object)index));
+        requestBuilder.Format("/json/value/[%d]", ((object)index));
         await R(requestBuilder.GetText(), item);
         Gf(item);
         u(item.W(), item.x(), item.D(), item.n(), item.I(), item.b());
@@ -221,7 +221,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       {
         item = new ItemSink();
         // When eoe is set, the item data is read from the element's remoteItem object.
-        requestBuilder.I((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
+        requestBuilder.Format((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
         await q(requestBuilder.GetText(), item);
         Gm(item);
         FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());

@@ -188,13 +188,13 @@ namespace CloudStorage {
 							pathBuilder.Set(((ClientBase)Owner).I());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
-							Sink.Z(pathBuilder.ek(pathBuilder.eM(':') + 1));
+							Sink.Z(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
 							if (pathBuilder.Length() > 0)
 							{
 								// Joins the parent value and the name as "parent/name" only when
 								// the trimmed parent path is non-empty, so items at the top level
 								// keep the empty value set in step 13.
-								pathBuilder.I("%s/%s", new object[] { Sink.pq(), Sink.pp() });
+								pathBuilder.Format("%s/%s", new object[] { Sink.pq(), Sink.pp() });
 								Sink.NU(pathBuilder.GetText());
 							}
 						}

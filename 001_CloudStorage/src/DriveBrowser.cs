@@ -159,10 +159,10 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       TextBuffer2 scope = new TextBuffer2();
       scope.Set(value);
-      scope.Y();
+      scope.Trim();
       // Only these two scopes are accepted. The stored value is the processed copy, not the raw
       // argument.
-      if (!scope.Z("anonymous") && !scope.Z("organization")) throw new ApiException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
+      if (!scope.EqualsIgnoreCase("anonymous") && !scope.EqualsIgnoreCase("organization")) throw new ApiException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
       linkScopeValue.Set(scope.GetText());
   }
   
@@ -206,14 +206,14 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   public void SetBaseUrl(string value)
   {
       baseUrlValue.Set(value);
-      baseUrlValue.x();
+      baseUrlValue.Trim();
       if (baseUrlValue.Length() == 0)
       {
           baseUrlValue.Set("https://graph.microsoft.com");
       }
       else if (baseUrlValue.EndsWith("/"))
       {
-          baseUrlValue.n(0, baseUrlValue.Length() - 1);
+          baseUrlValue.KeepRange(0, baseUrlValue.Length() - 1);
       }
   }
   
@@ -410,11 +410,11 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       if (base.W(path) == 0) return;
       TextBuffer2 normalized = new TextBuffer2();
       normalized.Set(path);
-      normalized.x();
+      normalized.Trim();
       // Double backslashes are replaced before single ones, so a doubled separator becomes one '/'
       // rather than two.
-      normalized.r("\\\\", "/");
-      normalized.r("\\", "/");
+      normalized.Replace("\\\\", "/");
+      normalized.Replace("\\", "/");
       // Only the first path segment opens with ':'. Later calls on the same url only join with
       // '/'.
       if (!url.Contains(":"))
@@ -422,15 +422,15 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           url.Append(':');
       }
       // Exactly one '/' separates url and path, whether either side already has one or not.
-      if (url.EndsWith("/") && normalized.eQ("/"))
+      if (url.EndsWith("/") && normalized.StartsWith("/"))
       {
-          normalized.C(1);
+          normalized.RemoveStart(1);
       }
-      else if (!url.EndsWith("/") && !normalized.eQ("/"))
+      else if (!url.EndsWith("/") && !normalized.StartsWith("/"))
       {
           url.Append('/');
       }
-      url.eO(normalized.GetText());
+      url.AppendUrlEncoded(normalized.GetText());
   }
   
   /// <summary>
@@ -442,23 +442,23 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       if (driveFolderValue.Length() > 0)
       {
           url.Set("/drives/");
-          url.eO(driveFolderValue.GetText());
+          url.AppendUrlEncoded(driveFolderValue.GetText());
       }
       else if (groupIdValue.Length() > 0)
       {
           url.Set("/groups/");
-          url.eO(groupIdValue.GetText());
+          url.AppendUrlEncoded(groupIdValue.GetText());
           url.Append("/drive");
       }
       else if (siteIdValue.Length() > 0)
       {
           url.Set("/sites/");
-          url.eO(siteIdValue.GetText());
+          url.AppendUrlEncoded(siteIdValue.GetText());
           url.Append("/drive");
       }
       else if (userIdValue.Length() > 0)
       {
-          url.I("/users/%s/drive", new object[] { userIdValue.GetText() });
+          url.Format("/users/%s/drive", new object[] { userIdValue.GetText() });
       }
       else
       {
@@ -486,7 +486,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       if (base.W(itemId) > 0)
       {
           url.Append("/items/");
-          url.eO(itemId);
+          url.AppendUrlEncoded(itemId);
           AppendDriveUrl(itemSubPath, url);
       }
       else if (base.W(path) > 0)
@@ -512,7 +512,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           {
               if (url.EndsWith("/"))
               {
-                  url.n(0, url.Length() - 1);
+                  url.KeepRange(0, url.Length() - 1);
               }
               url.Append(':');
           }
@@ -572,13 +572,13 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       expirationValue.Set(JsonDocument.Y());
       JsonDocument.C("/json/nextExpectedRanges/[1]");
       range.Set(JsonDocument.Y());
-      int dash = range.eM('-');
+      int dash = range.IndexOf('-');
       // The dash must follow at least one digit. A missing dash, or a range starting with '-',
       // fails with 600.
       if (dash > 0)
       {
-          range.n(0, dash);
-          StartByte = range.a();
+          range.KeepRange(0, dash);
+          StartByte = range.ToLong();
       }
       else throw new ApiException(600, "Could not parse upload response.");
   }
@@ -631,25 +631,25 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           url.Append("/v1.0");
       }
       url.Append(path);
-      url.I();
+      url.Trim();
       if (skipQueryParams) return;
       for (int i = 0; i < customQueryOptions.Count; i++)
       {
           QueryParam option = (QueryParam)customQueryOptions[i];
           AddHeader(option.x(), option.I());
       }
-      int queryStart = url.eM('?');
+      int queryStart = url.IndexOf('?');
       if (queryStart > -1)
       {
           StringList2 pairs = new StringList2();
-          ParseValues(url.ek(queryStart + 1), "&", pairs);
-          url.n(0, queryStart);
+          ParseValues(url.SubstringFrom(queryStart + 1), "&", pairs);
+          url.KeepRange(0, queryStart);
           TextBuffer2 name = new TextBuffer2();
           TextBuffer2 value = new TextBuffer2();
           for (int index = 0; index < pairs.U(); index++)
           {
               name.Set(pairs.U(index));
-              int separator = name.eM('=');
+              int separator = name.IndexOf('=');
               // A pair with no '=' or with '=' as its last character gets an empty value. A pair
               // that starts with '=' and has a value after it is dropped.
               if (separator < 0 || !(separator < name.Length() - 1))
@@ -658,8 +658,8 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
               }
               else if (separator > 0)
               {
-                  value.Set(name.ek(separator + 1));
-                  name.n(0, separator);
+                  value.Set(name.SubstringFrom(separator + 1));
+                  name.KeepRange(0, separator);
               }
               else
               {
@@ -667,11 +667,11 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
               }
               if (decodeQueryValues)
               {
-                  name.T();
-                  value.T();
+                  name.UrlDecode();
+                  value.UrlDecode();
                   if (StringUtil2.VP(value.GetText()))
                   {
-                      value.b(value.GetText());
+                      value.SetUtf8FromRaw(value.GetText());
                   }
               }
               AddHeader(name.GetText(), value.GetText());
@@ -681,9 +681,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       {
           QueryParam param = (QueryParam)AdditionalHeaders[i];
           url.Append(i > 0 ? '&' : '?');
-          url.eO(param.x());
+          url.AppendUrlEncoded(param.x());
           url.Append('=');
-          url.eO(param.I());
+          url.AppendUrlEncoded(param.I());
       }
   }
   

@@ -56,13 +56,13 @@ namespace CloudStorage {
             TextBuffer2 status;
             status = new TextBuffer2();
             status.Set(te());
-            if (status.ed("308") > 0) {
+            if (status.IndexOf("308") > 0) {
                 range.Set(cW("Range"));
                 if (range.Length() > 0) {
-                    int dash = range.ed("-");
+                    int dash = range.IndexOf("-");
                     if (dash > 0) {
-                        range.C(dash + 1);
-                        StartByte = range.a() + 1L;
+                        range.RemoveStart(dash + 1);
+                        StartByte = range.ToLong() + 1L;
                         return 0;
                     }
                 }
@@ -95,15 +95,15 @@ namespace CloudStorage {
         private void ResolveExportMimeType(TextBuffer2 mimeType, TextBuffer2 extension) {
             TextBuffer2 format;
             format = new TextBuffer2();
-            if (mimeType.Z("application/vnd.google-apps.document")) {
+            if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.document")) {
                 format.Set(docsExportFormat.GetText());
-                if (format.eM('.') == 0) {
-                    format.C(1);
+                if (format.IndexOf('.') == 0) {
+                    format.RemoveStart(1);
                 }
-                int comma = format.eM(',');
+                int comma = format.IndexOf(',');
                 if (comma != -1) {
-                    mimeType.Set(format.ek(comma + 1));
-                    format.n(0, comma);
+                    mimeType.Set(format.SubstringFrom(comma + 1));
+                    format.KeepRange(0, comma);
                 } else {
                     if (p(format.GetText(), "docx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
@@ -125,15 +125,15 @@ namespace CloudStorage {
                         throw new ApiException(202, "Invalid value set for DocsExportFormat setting.");
                     }
                 }
-            } else if (mimeType.Z("application/vnd.google-apps.drawing")) {
+            } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.drawing")) {
                 format.Set(drawingsExportFormat.GetText());
-                if (format.eM('.') == 0) {
-                    format.C(1);
+                if (format.IndexOf('.') == 0) {
+                    format.RemoveStart(1);
                 }
-                int comma = format.eM(',');
+                int comma = format.IndexOf(',');
                 if (comma != -1) {
-                    mimeType.Set(format.ek(comma + 1));
-                    format.n(0, comma);
+                    mimeType.Set(format.SubstringFrom(comma + 1));
+                    format.KeepRange(0, comma);
                 } else {
                     if (p(format.GetText(), "jpg") == 0 || p(format.GetText(), "jpeg") == 0) {
                         mimeType.Set("image/jpeg");
@@ -147,21 +147,21 @@ namespace CloudStorage {
                         throw new ApiException(202, "Invalid value set for DrawingsExportFormat setting.");
                     }
                 }
-            } else if (mimeType.Z("application/vnd.google-apps.form")) {
+            } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.form")) {
                 mimeType.Set("application/zip");
                 format.Set("zip");
-            } else if (mimeType.Z("application/vnd.google-apps.script")) {
+            } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.script")) {
                 mimeType.Set("application/vnd.google-apps.script+json");
                 format.Set("json");
-            } else if (mimeType.Z("application/vnd.google-apps.spreadsheet")) {
+            } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.spreadsheet")) {
                 format.Set(sheetsExportFormat.GetText());
-                if (format.eM('.') == 0) {
-                    format.C(1);
+                if (format.IndexOf('.') == 0) {
+                    format.RemoveStart(1);
                 }
-                int comma = format.eM(',');
+                int comma = format.IndexOf(',');
                 if (comma != -1) {
-                    mimeType.Set(format.ek(comma + 1));
-                    format.n(0, comma);
+                    mimeType.Set(format.SubstringFrom(comma + 1));
+                    format.KeepRange(0, comma);
                 } else {
                     if (p(format.GetText(), "csv") == 0) {
                         mimeType.Set("text/csv");
@@ -179,15 +179,15 @@ namespace CloudStorage {
                         throw new ApiException(202, "Invalid value set for SheetsExportFormat setting.");
                     }
                 }
-            } else if (mimeType.Z("application/vnd.google-apps.presentation")) {
+            } else if (mimeType.EqualsIgnoreCase("application/vnd.google-apps.presentation")) {
                 format.Set(presentationExtension.GetText());
-                if (format.eM('.') == 0) {
-                    format.C(1);
+                if (format.IndexOf('.') == 0) {
+                    format.RemoveStart(1);
                 }
-                int comma = format.eM(',');
+                int comma = format.IndexOf(',');
                 if (comma != -1) {
-                    mimeType.Set(format.ek(comma + 1));
-                    format.n(0, comma);
+                    mimeType.Set(format.SubstringFrom(comma + 1));
+                    format.KeepRange(0, comma);
                 } else {
                     if (p(format.GetText(), "odp") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.presentation");
@@ -288,32 +288,32 @@ namespace CloudStorage {
             if (!isCancelled) {
                 url.Set(baseUrl.GetText());
                 if (url.EndsWith("/")) {
-                    url.n(0, url.Length() - 1);
+                    url.KeepRange(0, url.Length() - 1);
                 }
             } else {
                 url.Clear();
             }
             url.Append(path);
-            url.I();
+            url.Trim();
             MergeQueryParameters();
-            int questionMark = url.eM('?');
+            int questionMark = url.IndexOf('?');
             if (questionMark > -1) {
                 StringList2 pairs;
                 pairs = new StringList2();
-                AddFieldsQuery(url.ek(questionMark + 1), "&", pairs);
-                url.n(0, questionMark);
+                AddFieldsQuery(url.SubstringFrom(questionMark + 1), "&", pairs);
+                url.KeepRange(0, questionMark);
                 TextBuffer2 pair;
                 pair = new TextBuffer2();
                 TextBuffer2 value;
                 value = new TextBuffer2();
                 for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
                     pair.Set(pairs.U(pairIndex));
-                    int equals = pair.eM('=');
+                    int equals = pair.IndexOf('=');
                     if (equals < 0 || !(equals < pair.Length() - 1)) {
                         value.Clear();
                     } else if (equals > 0) {
-                        value.Set(pair.ek(equals + 1));
-                        pair.n(0, equals);
+                        value.Set(pair.SubstringFrom(equals + 1));
+                        pair.KeepRange(0, equals);
                     } else {
                         continue;
                     }
@@ -324,9 +324,9 @@ namespace CloudStorage {
             while (paramIndex < icp.Count) {
                 QueryParam param = (QueryParam)icp[paramIndex];
                 url.Append(paramIndex > 0 ? '&' : '?');
-                url.eO(param.x());
+                url.AppendUrlEncoded(param.x());
                 url.Append('=');
-                url.eO(param.I());
+                url.AppendUrlEncoded(param.I());
                 paramIndex++;
             }
         }
@@ -561,7 +561,7 @@ namespace CloudStorage {
                 }
                 if (request.H("IncludeAllFields")) {
                     if (request.a()) {
-                        result = client.defaultFieldsMode.Z("*") ? "True" : "False";
+                        result = client.defaultFieldsMode.EqualsIgnoreCase("*") ? "True" : "False";
                     } else if (request.T()) {
                         client.defaultFieldsMode.Set("*");
                     } else {

@@ -113,7 +113,7 @@ namespace CloudStorage
 				{
 					UploadRequest currentFile = new UploadRequest();
 					TextBuffer2 fieldsBuilder = new TextBuffer2();
-					if (edt.Z("default"))
+					if (edt.EqualsIgnoreCase("default"))
 					{
 						fieldsBuilder.Set(useMinimalFields ? "id,mimeType,modifiedTime,originalFilename,md5Checksum,size" : "copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink");
 					}
@@ -155,7 +155,7 @@ namespace CloudStorage
 			ChunkStatus sharedDrive = new ChunkStatus();
 			requestUrl.Set("/drive/v3/drives");
 			requestUrl.Append('/');
-			requestUrl.eO(driveId);
+			requestUrl.AppendUrlEncoded(driveId);
 			mE("capabilities,createdTime,hidden,id,name,restrictions");
 			v(eds, "useDomainAdminAccess", "true");
 
@@ -176,9 +176,9 @@ namespace CloudStorage
 			UploadWindow permission = new UploadWindow();
 			requestUrl.Set("/drive/v3/files");
 			requestUrl.Append('/');
-			requestUrl.eO(fileId);
+			requestUrl.AppendUrlEncoded(fileId);
 			requestUrl.Append("/permissions/");
-			requestUrl.eO(permissionId);
+			requestUrl.AppendUrlEncoded(permissionId);
 			SetQueryParameter("supportsAllDrives", "true");
 			mE("allowFileDiscovery,domain,emailAddress,id,role,type");
 			v(eds, "useDomainAdminAccess", "true");

@@ -1264,7 +1264,7 @@ namespace CloudStorage {
 						c.RequestJson.StartObject(null);
 						await c.i("role", role.GetText());
 						await c.i("type", type.GetText());
-						if (type.Z("domain")) await c.f("domain", Source.GetCaption(), 2);
+						if (type.EqualsIgnoreCase("domain")) await c.f("domain", Source.GetCaption(), 2);
 						else await c.f("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path, 2, c.RequestJson.GetOutput());

@@ -876,7 +876,7 @@ namespace CloudStorage
 		/// </summary>
 		private void ApplyDefaultFields(string fields)
 		{
-			if (this.defaultFieldsMode.Z("default"))
+			if (this.defaultFieldsMode.EqualsIgnoreCase("default"))
 			{
 				this.jR("fields", fields);
 				return;
@@ -1012,10 +1012,10 @@ namespace CloudStorage
 					// or exportType.
 					TextBuffer2 currentCopy = new TextBuffer2();
 					TextBuffer2 exportCopy = new TextBuffer2();
-					currentCopy.eG(target);
-					exportCopy.eG(exportType);
-					currentCopy.b();
-					exportCopy.b();
+					currentCopy.CopyFrom(target);
+					exportCopy.CopyFrom(exportType);
+					currentCopy.ToLower();
+					exportCopy.ToLower();
 					if (!currentCopy.EndsWith(exportCopy.GetText()))
 					{
 						target.Append(exportType.GetText());

@@ -61,9 +61,9 @@ namespace CloudStorage
 				TextBuffer2 localPath = new TextBuffer2();
 				extension.Set(".");
 				extension.Append(options.GetKind());
-				extension.b();
+				extension.ToLower();
 				localPath.Set(icf.Vy());
-				localPath.b();
+				localPath.ToLower();
 				// For a kind of "docx" the check looks for ".docx", so a path already ending in
 				// ".docx" is left as it is.
 				if (!localPath.EndsWith(extension.GetText()))

@@ -30,16 +30,16 @@ namespace CloudStorage
                         if (mode == 1)
                         {
                             isContinuation = (dwj.Length() > 0);
-                            cursor.eG(dwj);
+                            cursor.CopyFrom(dwj);
                         }
                         else
                         {
                             isContinuation = (dvv.Length() > 0);
 
                             if (isContinuation)
-                                cursor.eG(dvv);
+                                cursor.CopyFrom(dvv);
                             else
-                                cursor.eG(dwe);
+                                cursor.CopyFrom(dwe);
                         }
                         url.Set("https://api.dropboxapi.com/2/files/list_folder");
                         // Any cursor switches to the continue endpoint, which accepts only the

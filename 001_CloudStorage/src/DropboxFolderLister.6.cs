@@ -9,8 +9,8 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     bool isFile = true;
     if (await t(path, "/.tag") != false) {
       buffer.Set(I());
-      entry.SetFinished(buffer.Z("deleted"));
-      isFile = !buffer.Z("folder");
+      entry.SetFinished(buffer.EqualsIgnoreCase("deleted"));
+      isFile = !buffer.EqualsIgnoreCase("folder");
     }
 
     // Attempts records the item type: 0 for a file, 1 for a folder. An entry with no ".tag" is
@@ -84,7 +84,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // Link indexes start at 1 in the JSON path syntax, so the loop runs from 1 to count.
     for (int i = 1; i <= count; i++) {
       ChunkInfo link = new ChunkInfo();
-      linkPath.I("/json/links/[%d]", i);
+      linkPath.Format("/json/links/[%d]", i);
       await LoadSharedLinkAsync(linkPath.GetText(), link);
       dvq.Add(link);
       FireSharedLinkList(link.GetLocation(), link.GetMime(), link.GetHash(), link.GetChecksum(), link.GetChunkIndex(), link.GetChunkCount(), link.GetName());
@@ -124,11 +124,11 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     parentPath.Set(source.GetText());
     // Cuts the path at its last '/', leaving the parent directory, so only the parent is looked up
     // and the leaf keeps its own spelling.
-    parentPath.n(0, parentPath.eM('/'));
+    parentPath.KeepRange(0, parentPath.IndexOf('/'));
     await LoadMetadataAsync(parentPath.GetText(), metadata);
     // Swaps the parent prefix for the lowercase path_lower the service returned, so later requests
     // use the stored case of the parent.
-    source.r(parentPath.GetText(), metadata.GetBody());
+    source.Replace(parentPath.GetText(), metadata.GetBody());
   }
 
   public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {

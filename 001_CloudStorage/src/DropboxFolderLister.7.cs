@@ -39,7 +39,7 @@ namespace CloudStorage
 				try {
 					// The cursor offset is StartByte, the byte count already sent in this session,
 					// not the offset argument; the server checks it against what it has received.
-					payload.I("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.GetText(), StartByte);
+					payload.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.GetText(), StartByte);
 					AddHeader("arg", payload.GetText());
 				} finally {
 					payload = null;
@@ -74,7 +74,7 @@ namespace CloudStorage
 				due.p(error.GetText());
 				await due.LP();
 				due.C("/json/error/.tag");
-				log.I("Server Error [%s]", I());
+				log.Format("Server Error [%s]", I());
 				// A user-facing message is preferred; the error summary is only used when none is
 				// present.
 				bool isUserMessage = await l("/json/user_message");

@@ -87,12 +87,12 @@ namespace CloudStorage {
  /// </summary>
  public void SetEndpointSuffix(string value)  {
 	endpointSuffix.Set(value);
-	endpointSuffix.x();
+	endpointSuffix.Trim();
 	if (endpointSuffix.Length() == 0) {
 		endpointSuffix.Set(".core.windows.net");
 	}
 	else if (endpointSuffix.EndsWith("/")) {
-		endpointSuffix.n(0,endpointSuffix.Length() - 1);
+		endpointSuffix.KeepRange(0,endpointSuffix.Length() - 1);
 	}
 }
  private int GetMaxResults()  {
@@ -157,8 +157,8 @@ namespace CloudStorage {
  /// </summary>
  public void SetDirectoryPath(string value)  {
 	shareName.Set(value);
-	shareName.r("/","");
-	shareName.Y();
+	shareName.Replace("/","");
+	shareName.Trim();
 }
  public string GetSharedAccessSignature()  {
 	return sharedAccessSignature.GetText();
@@ -292,7 +292,7 @@ namespace CloudStorage {
 	BuildUrl(shareName.GetText(), filePath, query);
 	AddHeader("comp", "range");
 	AddRequestHeader("x-ms-write", "clear");
-	ExtraBuffer.I("bytes=%lld-%lld", first, last);
+	ExtraBuffer.Format("bytes=%lld-%lld", first, last);
 	AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
 	await SendCommandAsync(query.GetText(), 5, "");
 }
@@ -305,7 +305,7 @@ namespace CloudStorage {
 	ThrowIfEmpty(destPath, "ToFilePath must be specified when calling this method.", true);
 	source = new TextBuffer2();
 	source.Set(((CharsetHolder)this).W(containerPath) > 0 ? containerPath : shareName.GetText());
-	source.Y();
+	source.Trim();
 	dest = new TextBuffer2();
 	BuildUrl(source.GetText(), destPath, dest);
 	BuildUrl(shareName.GetText(), sourcePath, ExtraBuffer);
@@ -315,7 +315,7 @@ namespace CloudStorage {
 	ReadCopyStatus();
 	// The copy id is returned only while the copy is still pending. A copy that completes at once
 	// yields an empty string.
-	return copyStatus.Z("pending") ? copyId.GetText() : "";
+	return copyStatus.EqualsIgnoreCase("pending") ? copyId.GetText() : "";
 }
  public async System.Threading.Tasks.Task<string> CreateFileAsync(string newPath, long newSize)  {
 	TextBuffer2 query;
@@ -443,7 +443,7 @@ namespace CloudStorage {
 	url = new TextBuffer2();
 	NormalizePath(path, url);
 	// A lone "/" means the whole share, so it is treated as an empty path.
-	if (url.Z("/"))
+	if (url.EqualsIgnoreCase("/"))
 		url.Clear();
 	ExtraBuffer.Clear();
 	try {
@@ -616,7 +616,7 @@ namespace CloudStorage {
 	// File (0) and directory (1) need a path. Share (2) ignores it and targets the share root.
 	if (type < 2 && (((object)tag == null || ((CharsetHolder)this).W(tag) == 0))) {
 		query = new TextBuffer2();
-		query.I("Path must be specified when calling this method with a ResourceType of %d.", type);
+		query.Format("Path must be specified when calling this method with a ResourceType of %d.", type);
 		throw new ApiException(604, query.GetText());
 	}
 	address = new TextBuffer2();
@@ -640,7 +640,7 @@ namespace CloudStorage {
 	address = new TextBuffer2();
 	NormalizePath(filePath, address);
 	await UploadFileAsync(address.GetText());
-	ExtraBuffer.eG(address);
+	ExtraBuffer.CopyFrom(address);
 	return ExtraBuffer.GetText();
 }
  private void AddMetadataHeaders()  {
@@ -651,7 +651,7 @@ namespace CloudStorage {
 	for (int i = 0; i < metadata.Count; i++) {
 		item = (HeaderEntry)metadata[i];
 		name.Set(item.v());
-		if (!name.eQ("x-ms-meta-")) {
+		if (!name.StartsWith("x-ms-meta-")) {
 			name.Set("x-ms-meta-");
 			name.Append(item.v());
 		}
@@ -674,7 +674,7 @@ namespace CloudStorage {
 			}
 			SharedKeySigner.C(path, url);
 			if (url.EndsWith("/")) {
-				url.n(0, url.Length() - 1);
+				url.KeepRange(0, url.Length() - 1);
 			}
 		}
 	}
@@ -691,7 +691,7 @@ namespace CloudStorage {
 	}
 	result.Append(path);
 	if (result.Length() > 1 && result.EndsWith("/")) {
-		result.n(0, result.Length() - 1);
+		result.KeepRange(0, result.Length() - 1);
 	}
 }
  private async System.Threading.Tasks.Task GetPropertiesAsync(string path, int type)  {
@@ -726,10 +726,10 @@ namespace CloudStorage {
 	for (int i = 0; i < headers.Count; i++) {
 		MetadataEntry header = (MetadataEntry)headers[i];
 		name.Set(header.J());
-		if (name.eQ("x-ms-meta-")) {
+		if (name.StartsWith("x-ms-meta-")) {
 			// Strip the 10-character "x-ms-meta-" prefix so stored names match what
 			// AddMetadataEntry accepts.
-			name.C(10);
+			name.RemoveStart(10);
 			AddMetadataEntry(name.GetText(), header.p());
 		}
 	}
@@ -742,13 +742,13 @@ namespace CloudStorage {
 	entry.b(GetHeaderValue("Last-Modified"));
 	value.Set(path);
 	// When the path has no "/", el returns -1 and the whole path is kept as the name.
-	value.C(value.el('/') + 1);
+	value.RemoveStart(value.LastIndexOf('/') + 1);
 	entry.I(value.GetText());
 	entry.x(path);
 	entry.S(share);
 	value.Set(GetHeaderValue("Content-Length"));
 	// A missing Content-Length is recorded as 0 rather than parsed.
-	entry.g(value.Length() > 0 ? value.a() : 0L);
+	entry.g(value.Length() > 0 ? value.ToLong() : 0L);
 	entry.e(type);
 }
  private void ParseEntries(string share, string directory)  {
@@ -783,7 +783,7 @@ namespace CloudStorage {
 	entry.l(GetHeaderValue("Last-Modified"));
 	entry.v(share);
 	value.Set(GetHeaderValue("x-ms-share-quota"));
-	entry.I(value.o());
+	entry.I(value.ToLong());
 }
  private void ParseShares()  {
 	base.U("/EnumerationResults/Shares");
@@ -919,13 +919,13 @@ namespace CloudStorage {
 	if (((CharsetHolder)this).W(GetSharedAccessSignature()) > 0) {
 		TextBuffer2 copy = new TextBuffer2();
 		copy.Set(GetSharedAccessSignature());
-		int pos = copy.eM('?');
+		int pos = copy.IndexOf('?');
 		
 		if (pos > -1) {
-			copy.C(pos + 1);
+			copy.RemoveStart(pos + 1);
 		}
 		
-		pos = url.eM('?');
+		pos = url.IndexOf('?');
 		
 		if (pos == -1) {
 			url.Append("?");
@@ -973,30 +973,30 @@ namespace CloudStorage {
 
 	builder = url;
 	builder.Set(tag);
-	builder.x();
+	builder.Trim();
 	for (i = 0; i < queryParams.Count; i++) {
 		entry = (QueryParam)queryParams[i];
 		AddHeader(entry.x(), entry.I());
 	}
-	p = builder.eM('?');
+	p = builder.IndexOf('?');
 	if (p > -1) {
 		collection = new StringList2();
-		ParseValues(builder.ek(p + 1), "&", collection);
-		builder.n(0, p);
+		ParseValues(builder.SubstringFrom(p + 1), "&", collection);
+		builder.KeepRange(0, p);
 		pair = new TextBuffer2();
 		tempMetaData = new TextBuffer2();
 		i2 = 0;
 		while (i2 < collection.U()) {
 			pair.Set(collection.U(i2));
-			i3 = pair.eM('=');
+			i3 = pair.IndexOf('=');
 			// i3 >= length-1 means "=" is the last character, so the value is empty.
 			if (i3 < 0 || i3 >= pair.Length() - 1) {
 				tempMetaData.Clear();
 				AddHeader(pair.GetText(), tempMetaData.GetText());
 			} else if (i3 > 0) {
-				tempMetaData.Set(pair.ek(i3 + 1));
-				tempMetaData.T();
-				pair.n(0, i3);
+				tempMetaData.Set(pair.SubstringFrom(i3 + 1));
+				tempMetaData.UrlDecode();
+				pair.KeepRange(0, i3);
 				AddHeader(pair.GetText(), tempMetaData.GetText());
 			}
 			i2 = i2 + 1;
@@ -1005,9 +1005,9 @@ namespace CloudStorage {
 	for (i3 = 0; (i3) < (AdditionalHeaders.Count); i3++) {
 		entry = (QueryParam)AdditionalHeaders[i3];
 		builder.Append(i3 > 0 ? '&' : '?');
-		builder.eO(entry.x());
+		builder.AppendUrlEncoded(entry.x());
 		builder.Append('=');
-		builder.eO(entry.I());
+		builder.AppendUrlEncoded(entry.I());
 	}
 }
  /// <summary>
@@ -1025,18 +1025,18 @@ namespace CloudStorage {
 	reader.M(true);
 	while (reader.o()) {
 		h.Set(reader.e());
-		int p = h.eM(':');
+		int p = h.IndexOf(':');
 		if (!(p < 0)) {
 			pair = new Header();
 			pair.C(h.GetText(),p);
-			h.eX(p+1);
-			h.x();
+			h.RemoveStart(p+1);
+			h.Trim();
 			pair.e(h.GetText());
 			ico.Add(pair);
 		}
 		else
 			if (pair != null) {
-				h.x();
+				h.Trim();
 				pair.l(" ");
 				pair.l(h.GetText());
 			}
@@ -1085,7 +1085,7 @@ namespace CloudStorage {
 	if (!(base.W(value) > 0)) return;
 	error = new TextBuffer2();
 	try {
-		error.I("Server Error [%s]: ", value);
+		error.Format("Server Error [%s]: ", value);
 		error.Append(LO(te()));
 	}
 	catch (Exception) {
@@ -1105,7 +1105,7 @@ namespace CloudStorage {
 		iev.p(message.GetText());
 		await iev.b();
 		U("/Error/Code");
-		small.I("Server Error [%s]", I());
+		small.Format("Server Error [%s]", I());
 		if (await T("/Error/Message")) {
 			small.Append(": ");
 			small.Append(I());

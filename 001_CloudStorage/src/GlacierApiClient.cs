@@ -72,7 +72,7 @@ namespace CloudStorage
 		public void SetLocalFile(string value)
 		{
 			accessKey.Set(value);
-			accessKey.x();
+			accessKey.Trim();
 		}
 		public byte[] GetAutoClose()
 		{
@@ -89,11 +89,11 @@ namespace CloudStorage
 		public void SetEncryptionKey(string value)
 		{
 			url.Set(value);
-			url.I();
+			url.Trim();
 			// A trailing slash is removed so appended paths do not produce a double slash.
 			if (url.EndsWith("/")) 
 			{
-				url.n(0, url.Length() - 1);
+				url.KeepRange(0, url.Length() - 1);
 			}
 		}
 		public byte[] GetEncryptionAlgorithm()
@@ -161,12 +161,12 @@ namespace CloudStorage
 			region.Set(value);
 			// Region names are lowered before matching, so "EU" and "eu" both select eu-west-1; an
 			// empty value selects us-east-1.
-			region.Y();
+			region.Trim();
 			if (region.Length() == 0)
 			{
 				region.Set("us-east-1");
 			}
-			else if (region.Z("eu"))
+			else if (region.EqualsIgnoreCase("eu"))
 			{
 				region.Set("eu-west-1");
 			}
@@ -180,7 +180,7 @@ namespace CloudStorage
 		public void SetAccountId(string value)
 		{
 			secretKey.Set(value);
-			secretKey.x();
+			secretKey.Trim();
 		}
 		public bool GetUseHttps()
 		{
@@ -660,12 +660,12 @@ namespace CloudStorage
 			// Leaf chunks are 1 MiB; a 2.5 MiB body gives three leaf hashes, the last one over 0.5
 			// MiB.
 			int chunkSize = 1024 * 1024;
-			remaining.a(data.GetText(), data.Length());
+			remaining.Set(data.GetText(), data.Length());
 			// An empty body yields no leaf hashes, so the combined result is empty.
 			while (remaining.Length() > 0)
 			{
 				int length = remaining.Length() > chunkSize ? chunkSize : remaining.Length();
-				chunk.a(remaining.GetText(), length);
+				chunk.Set(remaining.GetText(), length);
 				SignatureBuilder.r(chunk, result);
 				hashes.Append(result.GetText(), result.Length());
 				if (length == remaining.Length())
@@ -674,7 +674,7 @@ namespace CloudStorage
 				}
 				else
 				{
-					remaining.C(length);
+					remaining.RemoveStart(length);
 				}
 			}
 			CombineTreeHashes(hashes, result, hexEncode);
@@ -691,16 +691,16 @@ namespace CloudStorage
 			TextBuffer2 next = new TextBuffer2();
 			TextBuffer2 pair = new TextBuffer2();
 			result.Clear();
-			next.a(hashes.GetText(), hashes.Length());
+			next.Set(hashes.GetText(), hashes.Length());
 			// With five leaf hashes the levels hold 5, then 3 (two pairs plus the carried leaf),
 			// then 2, then 1 hash.
 			while (next.Length() > HashLength)
 			{
-				level.a(next.GetText(), next.Length());
+				level.Set(next.GetText(), next.Length());
 				next.Clear();
 				while (!(level.Length() < PairLength))
 				{
-					pair.a(level.GetText(), PairLength);
+					pair.Set(level.GetText(), PairLength);
 					SignatureBuilder.r(pair, result);
 					next.Append(result.GetText(), result.Length());
 					if (PairLength == level.Length())
@@ -709,7 +709,7 @@ namespace CloudStorage
 					}
 					else
 					{
-						level.C(PairLength);
+						level.RemoveStart(PairLength);
 					}
 				}
 				// Whatever is left in level here is the unpaired hash, or nothing when the count
@@ -722,7 +722,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				result.a(next.GetText(), next.Length());
+				result.Set(next.GetText(), next.Length());
 			}
 		}
 		/// <summary>
@@ -752,8 +752,8 @@ namespace CloudStorage
 		{
 			TextBuffer2 topic = new TextBuffer2();
 			topic.Set(notificationConfig.r());
-			topic.Y();
-			if (!topic.eQ("arn:aws:sns"))
+			topic.Trim();
+			if (!topic.StartsWith("arn:aws:sns"))
 			{
 				throw new ApiException(202, "A valid SNS Topic must be set before attempting this operation.");
 			}
@@ -770,7 +770,7 @@ namespace CloudStorage
 			buffer.Set(name);
 			for (int index = 0; index < buffer.Length(); index++)
 			{
-				char ch = buffer.eb(index);
+				char ch = buffer.CharAt(index);
 				bool isDigit = ch >= 48 && ch <= 57;
 				bool isLetter = (ch >= 97 && ch <= 122) || (ch >= 65 && ch <= 90);
 				switch (ch)
@@ -867,7 +867,7 @@ namespace CloudStorage
 		{
 			TextBuffer2 events = new TextBuffer2();
 			events.Set(value);
-			events.Y();
+			events.Trim();
 			bool archiveCompleted = events.Contains("archiveretrievalcompleted");
 			bool inventoryCompleted = events.Contains("inventoryretrievalcompleted");
 			// Only one event named selects 1 or 2; both or neither give 0, which FormatEvents
@@ -901,12 +901,12 @@ namespace CloudStorage
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			buffer.Set(range);
-			int dash = buffer.ed("-");
+			int dash = buffer.IndexOf("-");
 			// A dash at index 0 or missing leaves the whole text for parsing.
 			if (dash > 0) {
-				buffer.C(dash + 1);
+				buffer.RemoveStart(dash + 1);
 			}
-			long end = buffer.a();
+			long end = buffer.ToLong();
 			long start = GetRangeStart(range);
 
 			return end - start + 1;
@@ -915,11 +915,11 @@ namespace CloudStorage
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			buffer.Set(range);
-			int dash = buffer.ed("-");
+			int dash = buffer.IndexOf("-");
 			if (dash > 0) {
-				buffer.n(0, dash);
+				buffer.KeepRange(0, dash);
 			}
-			return buffer.a();
+			return buffer.ToLong();
 		}
 		private void ConfigureSigner()
 		{
@@ -999,12 +999,12 @@ namespace CloudStorage
 			ReadValue(path, "VaultARN", vaultArn);
 			job.SetKind(ParseJobAction(action.GetText()));
 			job.SetId(archive.GetText());
-			job.SetTimestamp(archiveBytes.a());
+			job.SetTimestamp(archiveBytes.ToLong());
 			job.SetName(archiveHash.GetText());
 			job.SetShared(completed.IsEqual("true"));
 			job.SetPathLower(completionDate.GetText());
 			job.SetPathDisplay(creationDate.GetText());
-			job.SetBytes(inventoryBytes.a());
+			job.SetBytes(inventoryBytes.ToLong());
 			job.SetContentHash(description.GetText());
 			job.SetRev(job_id.GetText());
 			job.SetClientModified(hash.GetText());
@@ -1071,7 +1071,7 @@ namespace CloudStorage
 				entry.SetToken(upload.GetText());
 				entry.SetHint(vaultArn.GetText());
 				// Reported as whole MiB, so a part size below 1 MiB reads as 0.
-				entry.SetStatus((int)(partBytes.a() / 1024 / 1024));
+				entry.SetStatus((int)(partBytes.ToLong() / 1024 / 1024));
 				multipartUploads.Add(entry);
 				FireMultipartUploadList(entry.GetPath(), entry.GetTitle(), entry.GetToken(), entry.GetHint(), entry.GetStatus());
 			}
@@ -1102,7 +1102,7 @@ namespace CloudStorage
 			ReadPath("/json/PartSizeInBytes", partBytes);
 			ReadPath("/json/VaultARN", vaultArn);
 			// Converts the reported part size in bytes back to whole MiB, dropping any remainder.
-			partSize = (int)(partBytes.o() / 1024 / 1024);
+			partSize = (int)(partBytes.ToLong() / 1024 / 1024);
 			int count = GetArrayCount("/json/Parts");
 			for (int index = 0; index < count; index++)
 			{
@@ -1159,8 +1159,8 @@ namespace CloudStorage
 			ReadValue(path, "VaultName", name);
 			vault.M(creationDate.GetText());
 			vault.b(inventoryDate.GetText());
-			vault.I(archiveCount.o());
-			vault.x(size.a());
+			vault.I(archiveCount.ToLong());
+			vault.x(size.ToLong());
 			vault.U(vaultArn.GetText());
 			vault.Y(name.GetText());
 			vaults.Add(vault);
@@ -1192,7 +1192,7 @@ namespace CloudStorage
 					int read;
 					while ((read = await stream.uy(buffer)) > 0)
 					{
-						output.e(buffer, read);
+						output.AppendBytes(buffer, read);
 					}
 				} catch (System.Exception) {
 					// Any read failure is reported as one error, dropping the original exception.
@@ -1258,19 +1258,19 @@ namespace CloudStorage
 			while (parser.o())
 			{
 				value.Set(parser.e());
-				int colon = value.eM(':');
+				int colon = value.IndexOf(':');
 				if (colon >= 0)
 				{
 					header = new Header();
 					header.C(value.GetText(), colon);
-					value.eX(colon + 1);
-					value.x();
+					value.RemoveStart(colon + 1);
+					value.Trim();
 					header.e(value.GetText());
 					ico.Add(header);
 				}
 				else if (header != null)
 				{
-					value.x();
+					value.Trim();
 					header.l(" ");
 					header.l(value.GetText());
 				}
@@ -1412,28 +1412,28 @@ namespace CloudStorage
 			path.Set(GetUrl());
 			// Query pairs already in the base URL are moved into the parameter list so they are
 			// signed and written back with the operation's own parameters.
-			int queryIndex = path.eM('?');
+			int queryIndex = path.IndexOf('?');
 			if (queryIndex > -1)
 			{
 				StringList2 pairs = new StringList2();
-				ParseValues(path.ek(queryIndex + 1), "&", pairs);
-				path.n(0, queryIndex);
+				ParseValues(path.SubstringFrom(queryIndex + 1), "&", pairs);
+				path.KeepRange(0, queryIndex);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
 				for (int index = 0; index < pairs.U(); index++)
 				{
 					name.Set(pairs.U(index));
-					int equals = name.eM('=');
+					int equals = name.IndexOf('=');
 					if (equals > 0 && equals < name.Length() - 1)
 					{
-						value.Set(name.ek(equals + 1));
+						value.Set(name.SubstringFrom(equals + 1));
 					}
 					else
 					{
 						value.Clear();
 					}
 					// A pair with no '=' gives -1 here.
-					name.n(0, equals);
+					name.KeepRange(0, equals);
 					AddHeader(name.GetText(), value.GetText());
 				}
 			}
@@ -1509,18 +1509,18 @@ namespace CloudStorage
 
 			// Placeholders are filled after the path is chosen; each value is encoded so it stays
 			// one path segment.
-			path.r("[VAULTNAME]", EncodePathSegment(vaultName.GetText()));
-			path.r("[ARCHIVEID]", EncodePathSegment(archiveId.GetText()));
-			path.r("[JOBID]", EncodePathSegment(jobId.GetText()));
-			path.r("[MULUPLOADID]", EncodePathSegment(uploadId.GetText()));
+			path.Replace("[VAULTNAME]", EncodePathSegment(vaultName.GetText()));
+			path.Replace("[ARCHIVEID]", EncodePathSegment(archiveId.GetText()));
+			path.Replace("[JOBID]", EncodePathSegment(jobId.GetText()));
+			path.Replace("[MULUPLOADID]", EncodePathSegment(uploadId.GetText()));
 
 			for (int index = 0; index < AdditionalHeaders.Count; index++)
 			{
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				path.Append(index > 0 ? '&' : '?');
-				path.eO(param.x());
+				path.AppendUrlEncoded(param.x());
 				path.Append('=');
-				path.eO(param.I());
+				path.AppendUrlEncoded(param.I());
 			}
 		}
 		private async System.Threading.Tasks.Task UploadDataAsync(TextBuffer2 body)
@@ -1548,7 +1548,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				body.n(requestData.b());
+				body.AppendBytes(requestData.b());
 			}
 			BeginNestedProgress(body.Length());
 		}
@@ -1617,17 +1617,17 @@ namespace CloudStorage
 		}
 		private void ReadResponseText(TextBuffer2 text)
 		{
-			text.n(tb());
+			text.AppendBytes(tb());
 		}
 		private void GetRegionFromUrl(string address, TextBuffer2 result)
 		{
 			try
 			{
 				result.Set(address);
-				result.Y();
+				result.Trim();
 				// Takes the text between "glacier." and ".amazonaws.com" as the region; if the
 				// address does not match, the configured region or us-east-1 is used.
-				result.n(result.ed("glacier.") + 8, result.ed(".amazonaws.com"));
+				result.KeepRange(result.IndexOf("glacier.") + 8, result.IndexOf(".amazonaws.com"));
 			}
 			catch
 				(System.Exception) {
@@ -1756,24 +1756,24 @@ namespace CloudStorage
 			ApiException error = null;
 			try
 			{
-				if (method.Z("GET"))
+				if (method.EqualsIgnoreCase("GET"))
 				{
 					await GetAsync(path);
 				}
-				else if (method.Z("POST"))
+				else if (method.EqualsIgnoreCase("POST"))
 				{
 					SetUrl(path);
 					await PostAsync();
 				}
-				else if (method.Z("PUT"))
+				else if (method.EqualsIgnoreCase("PUT"))
 				{
 					await PutAsync(path);
 				}
-				else if (method.Z("DELETE"))
+				else if (method.EqualsIgnoreCase("DELETE"))
 				{
 					await DeleteAsync(path);
 				}
-				else if (method.Z("HEAD"))
+				else if (method.EqualsIgnoreCase("HEAD"))
 				{
 					await HeadAsync(path);
 				}
@@ -1786,7 +1786,7 @@ namespace CloudStorage
 			{
 				TextBuffer2 body = new TextBuffer2();
 				TextBuffer2 message = new TextBuffer2();
-				body.n(tb());
+				body.AppendBytes(tb());
 				if (body.Length() > 0)
 				{
 					isJson = IsJsonResponse();
@@ -1865,7 +1865,7 @@ namespace CloudStorage
 					jsonReader.cY(path);
 					result.Set(jsonReader.Lh());
 					// A JSON null becomes an empty value, and surrounding quotes are stripped.
-					if (result.Z("null"))
+					if (result.EqualsIgnoreCase("null"))
 					{
 						result.Clear();
 					}

@@ -656,7 +656,7 @@ namespace CloudStorage
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			// The result depends only on value.Length, never on its characters.
-			buffer.p(value.Length, 'x');
+			buffer.Fill(value.Length, 'x');
 			return buffer.GetText();
 		}
 

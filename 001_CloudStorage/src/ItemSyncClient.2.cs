@@ -54,26 +54,26 @@ base.GB(value);
  }
  // Query text already in the base or upload address is split off here and re-added as parameters,
  // so the final loop writes it back with the switch's parameters under one '?' and '&'.
- queryIndex = url.eM('?');
+ queryIndex = url.IndexOf('?');
  if (queryIndex > -1) {
   StringList2 pairs = new StringList2();
-  ParseValues(url.ek(queryIndex + 1), "&", pairs);
-  url.n(0, queryIndex);
+  ParseValues(url.SubstringFrom(queryIndex + 1), "&", pairs);
+  url.KeepRange(0, queryIndex);
   var pair = new TextBuffer2();
   var value = new TextBuffer2();
   for (int i = 0; i < pairs.U(); i++) {
    pair.Set(pairs.U(i));
-   int separator = pair.eM('=');
+   int separator = pair.IndexOf('=');
    // A pair with no '=' or nothing after it gets an empty value; the name is then cut to the text
    // before '='.
    if (separator > 0 && separator < pair.Length() - 1) {
-    value.Set(pair.ek(separator + 1));
+    value.Set(pair.SubstringFrom(separator + 1));
    }
    else {
     value.Clear();
    }
    // With no '=', separator is -1, so this call gets a length of -1.
-   pair.n(0, separator);
+   pair.KeepRange(0, separator);
    AddHeader(pair.GetText(), value.GetText());
   }
  }
@@ -219,16 +219,16 @@ AddHeaderIfValue("type", userListType.GetText());
  }
  // Placeholders are replaced only after the path is built, so the ids fill any template chosen
  // above, including a custom path.
- url.r("[SUBDOMAIN]", subdomain.GetText());
- url.r("[ITEMID]", itemId.GetText());
- url.r("[LINKID]", linkId.GetText());
- url.r("[USERID]", userId.GetText());
+ url.Replace("[SUBDOMAIN]", subdomain.GetText());
+ url.Replace("[ITEMID]", itemId.GetText());
+ url.Replace("[LINKID]", linkId.GetText());
+ url.Replace("[USERID]", userId.GetText());
  for (int i = 0; i < AdditionalHeaders.Count; i++) {
   QueryParam param = (QueryParam) AdditionalHeaders[i];
   // The first parameter opens the query with '?' and the rest join with '&'; the values come in
   // the order they were added.
   url.Append((i > 0) ? '&' : '?');
-  url.eO(param.x());
+  url.AppendUrlEncoded(param.x());
   url.Append('=');
   // Upload-chunk values are appended as they stand, while every other operation writes them
   // through the same call that writes the names.
@@ -236,7 +236,7 @@ AddHeaderIfValue("type", userListType.GetText());
     url.Append(param.I());
   }
   else {
-    url.eO(param.I());
+    url.AppendUrlEncoded(param.I());
   }
  }
  }
@@ -579,7 +579,7 @@ AddHeaderIfValue("type", userListType.GetText());
   // The share state is turned to text and stored through the base class.
   await eue.v(true);
   ExtraBuffer.Set(eue.M());
-  ExtraBuffer.T();
+  ExtraBuffer.UrlDecode();
   StoreBaseValue(ExtraBuffer.GetText());
  }
  internal async Task<string> CopyItemAsync(string sourceItemId, string targetFolderId) {

@@ -131,8 +131,8 @@ namespace CloudStorage
 
       // Both cut positions come from idBuilder, not from the copy being cut, so they index the Id
       // text as read; the + 1 starts past the '=' found.
-      valueBuilder.n(idBuilder.eM('=') + 1, idBuilder.eM(','));
-      nameBuilder.C(idBuilder.el('=') + 1);
+      valueBuilder.KeepRange(idBuilder.IndexOf('=') + 1, idBuilder.IndexOf(','));
+      nameBuilder.RemoveStart(idBuilder.LastIndexOf('=') + 1);
 
       permission.n(nameBuilder.GetText());
       permission.b(valueBuilder.GetText());

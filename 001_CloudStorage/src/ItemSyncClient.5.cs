@@ -50,7 +50,7 @@ namespace CloudStorage {
 
 			await SendBodyAsync(Path, "odata.count", countBuffer);
 
-			for (index = 0; index < countBuffer.o(); ++index)
+			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
 				pathBuilder.Set(Path);
 				pathBuilder.Append("value/[");
@@ -72,7 +72,7 @@ namespace CloudStorage {
 
 			await SendBodyAsync(Path, "odata.count", countBuffer);
 
-			for (index = 0; index < countBuffer.o(); ++index)
+			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
 				pathBuilder.Set(Path);
 				pathBuilder.Append("value/[");
@@ -136,7 +136,7 @@ namespace CloudStorage {
 
 			await SendBodyAsync(Path, "odata.count", countBuffer);
 
-			for (index = 0; index < countBuffer.o(); ++index)
+			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
 				pathBuilder.Set(Path);
 				pathBuilder.Append("value/[");
@@ -157,7 +157,7 @@ namespace CloudStorage {
 
 			await SendBodyAsync(Path, "odata.count", countBuffer);
 
-			for (index = 0; index < countBuffer.o(); ++index)
+			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
 				pathBuilder.Set(Path);
 				pathBuilder.Append("value/[");

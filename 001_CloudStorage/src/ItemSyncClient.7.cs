@@ -20,7 +20,7 @@ namespace CloudStorage
 					await oauthHelper.v(false);
 				}
 				ics.Set(oauthHelper.M());
-				ics.T();
+				ics.UrlDecode();
 				StoreBaseValue(ics.GetText());
 			}
 			ResetBuffersForStatus(operation);
@@ -93,7 +93,7 @@ namespace CloudStorage
 				case 28:
 					// This overwrites the base value stored in ics above.
 					await ReadToBufferAsync("/json/FileSizeBytes",ics);
-					totalBytes=ics.a();
+					totalBytes=ics.ToLong();
 					break;
 				default:
 					break;

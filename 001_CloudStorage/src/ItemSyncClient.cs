@@ -204,7 +204,7 @@ namespace CloudStorage
 			// GB receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
 			// that same processed value.
 			baseUrl.Set(aa);
-			baseUrl.T();
+			baseUrl.UrlDecode();
 			GB(baseUrl.GetText());
 		}
 		public string GetBaseUrl()
@@ -298,7 +298,7 @@ namespace CloudStorage
 				break;
 			}
 			TextBuffer2 ad = new TextBuffer2();
-			ad.I("Can't find id: \"%s\" in the list.", new object[]
+			ad.Format("Can't find id: \"%s\" in the list.", new object[]
 			{
 				aa
 			});

@@ -268,16 +268,16 @@ namespace CloudStorage
 		{
 			if ((this.enabled && data.Length > 0))
 			{
-				buffer.e(data);
+				buffer.AppendBytes(data);
 				if (!isGet)
 				{
 					return;
 				}
-				if ((buffer.eQ(("GET "))))
+				if ((buffer.StartsWith(("GET "))))
 				{
-					if ((((buffer.Length() > 5) && (buffer.b(" ", 5) >= 0))))
+					if ((((buffer.Length() > 5) && (buffer.IndexOf(" ", 5) >= 0))))
 					{
-						buffer.n(4, buffer.ea(" "));
+						buffer.KeepRange(4, buffer.LastIndexOf(" "));
 						await this.client.PostFormAsync(clientId, buffer.GetText());
 					}
 					else

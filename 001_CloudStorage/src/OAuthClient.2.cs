@@ -290,24 +290,24 @@ namespace CloudStorage {
 			// username.
 			if (this.Username.Length > 0) {
 				FormBody.Append("&client_id=");
-				FormBody.eO(this.P);
+				FormBody.AppendUrlEncoded(this.P);
 				FormBody.Append("&username=");
-				FormBody.eO(this.Username);
+				FormBody.AppendUrlEncoded(this.Username);
 			} else {
 				FormBody.Append("&username=");
-				FormBody.eO(this.P);
+				FormBody.AppendUrlEncoded(this.P);
 			}
 			FormBody.Append("&password=");
-			FormBody.eO(this.hdq);
+			FormBody.AppendUrlEncoded(this.hdq);
 			if (this.f.Length > 0) {
 				FormBody.Append("&scope=");
-				FormBody.eO(this.f);
+				FormBody.AppendUrlEncoded(this.f);
 			}
 			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.U(); FieldIndex++) {
 				FormBody.Append("&");
 				FormBody.Append(this.FormVarNames.U(FieldIndex));
 				FormBody.Append("=");
-				FormBody.eO(this.FormVarValues.U(FieldIndex));
+				FormBody.AppendUrlEncoded(this.FormVarValues.U(FieldIndex));
 			}
 			try {
 				this.ir((this.Username.Length > 0) ? this.Username : this.P);

@@ -172,14 +172,14 @@ internal partial class OAuthClient: HttpRequestSender {
     for (index = 0; index < hdr.Count; index++) {
       header = (HttpHeader)hdr[index];
       if (header.GetFlag()) {
-        buffer.eO(header.x());
+        buffer.AppendUrlEncoded(header.x());
         buffer.Append('=');
-        buffer.eO(header.I());
+        buffer.AppendUrlEncoded(header.I());
         buffer.Append('&');
       }
     }
     // Drops the trailing separator; at least one '&' or '?' has always been written.
-    buffer.et(buffer.Length() - 1);
+    buffer.Truncate(buffer.Length() - 1);
     url = buffer.GetText();
 
     return url;
@@ -233,13 +233,13 @@ internal partial class OAuthClient: HttpRequestSender {
     body.Append("grant_type=client_credentials");
     if (f.Length > 0) {
       body.Append("&scope=");
-      body.eO(f);
+      body.AppendUrlEncoded(f);
     }
     for (int index = 0; index < FormVarNames.U(); index++) {
       body.Append("&");
       body.Append(FormVarNames.U(index));
       body.Append("=");
-      body.eO(FormVarValues.U(index));
+      body.AppendUrlEncoded(FormVarValues.U(index));
     }
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.

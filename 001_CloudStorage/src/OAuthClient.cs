@@ -293,11 +293,11 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("client_id=");
-            body.eO(this.P);
+            body.AppendUrlEncoded(this.P);
             if ((OAuthClient.fD(this.f) == false))
             {
                 body.Append("&scope=");
-                body.eO(this.f);
+                body.AppendUrlEncoded(this.f);
             }
 
             // The reply fields read below must come from this request, so they are read only after
@@ -334,13 +334,13 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("code=");
-            body.eO(this.hdn);
+            body.AppendUrlEncoded(this.hdn);
             body.Append("&client_id=");
-            body.eO(this.P);
+            body.AppendUrlEncoded(this.P);
             if ((OAuthClient.fD(this.hdq) == false))
             {
                 body.Append("&client_secret=");
-                body.eO(this.hdq);
+                body.AppendUrlEncoded(this.hdq);
             }
 
             body.Append("&grant_type=");
@@ -405,21 +405,21 @@ namespace CloudStorage {
                 if ((this.JwtServiceProvider == 1))
                 {
                     body.Append("scope=");
-                    body.eO(this.f);
+                    body.AppendUrlEncoded(this.f);
                     body.Append("&client_id=");
-                    body.eO(this.P);
+                    body.AppendUrlEncoded(this.P);
                     body.Append("&client_assertion_type=");
-                    body.eO("urn:ietf:params:oauth:client-assertion-type:jwt-bearer");
+                    body.AppendUrlEncoded("urn:ietf:params:oauth:client-assertion-type:jwt-bearer");
                     body.Append("&client_assertion=");
-                    body.eO(this.y);
+                    body.AppendUrlEncoded(this.y);
                     body.Append("&grant_type=client_credentials");
                 }
                 else if ((this.JwtServiceProvider == 0))
                 {
                     body.Append("grant_type=");
-                    body.eO("urn:ietf:params:oauth:grant-type:jwt-bearer");
+                    body.AppendUrlEncoded("urn:ietf:params:oauth:grant-type:jwt-bearer");
                     body.Append("&assertion=");
-                    body.eO(this.y);
+                    body.AppendUrlEncoded(this.y);
                 }
 
             }
@@ -428,18 +428,18 @@ namespace CloudStorage {
                 if ((isRefresh == true))
                 {
                     body.Append("refresh_token=");
-                    body.eO(this.L);
+                    body.AppendUrlEncoded(this.L);
                 }
                 else
                 {
                     body.Append("code=");
-                    body.eO(this.hdn);
+                    body.AppendUrlEncoded(this.hdn);
                     // IncludeEmptyRedirectUri makes an empty redirect_uri= field go out. Without
                     // it an empty redirect URI is left out of the body altogether.
                     if ((this.redirectUri.Length > 0 || this.IncludeEmptyRedirectUri))
                     {
                         body.Append("&redirect_uri=");
-                        body.eO(this.redirectUri);
+                        body.AppendUrlEncoded(this.redirectUri);
                     }
 
                 }
@@ -456,11 +456,11 @@ namespace CloudStorage {
                 else
                 {
                     body.Append("&client_id=");
-                    body.eO(this.P);
+                    body.AppendUrlEncoded(this.P);
                     if ((OAuthClient.fD(this.hdq) == false))
                     {
                         body.Append("&client_secret=");
-                        body.eO(this.hdq);
+                        body.AppendUrlEncoded(this.hdq);
                     }
 
                 }
@@ -471,7 +471,7 @@ namespace CloudStorage {
                 if ((this.grantMode == 0 && this.CodeChallengeMethod != 0))
                 {
                     body.Append("&code_verifier=");
-                    body.eO(this.XL);
+                    body.AppendUrlEncoded(this.XL);
                 }
 
                 body.Append(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
@@ -493,7 +493,7 @@ namespace CloudStorage {
                 body.Append("&");
                 body.Append(this.FormVarNames.U(index));
                 body.Append("=");
-                body.eO(this.FormVarValues.U(index));
+                body.AppendUrlEncoded(this.FormVarValues.U(index));
             }
 
             await this.e(this.hds, body.GetText(), true);

@@ -110,7 +110,7 @@ namespace CloudStorage {
 		/// <summary>result = the raw SHA-256 digest of the raw text of data.</summary>
 		public static void r(TextBuffer2 data, TextBuffer2 result) {
 			result.Clear();
-			result.n(Sha256(TextFormat.RawBytes(data.GetText())));
+			result.AppendBytes(Sha256(TextFormat.RawBytes(data.GetText())));
 		}
 
 		/// <summary>result = the lower-case hex of the raw text of data.</summary>
@@ -121,7 +121,7 @@ namespace CloudStorage {
 		/// <summary>result = the raw bytes of the hex text in data.</summary>
 		public static void U(TextBuffer2 hex, TextBuffer2 result) {
 			result.Clear();
-			result.n(TextFormat.FromHex(hex.GetText()));
+			result.AppendBytes(TextFormat.FromHex(hex.GetText()));
 		}
 
 		/// <summary>result = the lower-case hex SHA-256 of the raw text of data.</summary>

@@ -46,7 +46,7 @@ namespace CloudStorage {
     /// </summary>
     private void BuildRequestUrl(string aa, TextBuffer2 ab) {
       ab.Set(aa);
-      ab.I();
+      ab.Trim();
       int i;
       if(!isRefreshing) {
         // Copy all parameters
@@ -57,26 +57,26 @@ namespace CloudStorage {
       }
       // A result above -1 means the address already carries its own query. Those pairs are moved
       // into the parameter list, so they are written again below with the separators chosen there.
-      i = ab.eM('?');
+      i = ab.IndexOf('?');
       if(i > -1) {
         // Parse query out of url
         StringList2 qsPairs = new StringList2();
-        this.ParseValues(ab.ek((i + 1)), "&", qsPairs);
-        ab.n(0, i);
+        this.ParseValues(ab.SubstringFrom((i + 1)), "&", qsPairs);
+        ab.KeepRange(0, i);
         TextBuffer2 name = new TextBuffer2();
         TextBuffer2 value = new TextBuffer2();
         int k;
         for(k = 0; (k < qsPairs.U()); k = (k + 1)) {
           name.Set(qsPairs.U(k));
-          int j = name.eM('=');
+          int j = name.IndexOf('=');
           // A pair whose '=' sits at position 0 with text after it has no name and is dropped. A
           // pair with no '=', or with '=' as its last character, takes the else branch and keeps
           // the whole pair text as its name.
           if((j >= 0) && (j < (name.Length() - 1))) {
             // query param exists
             if(j > 0) {
-              value.Set(name.ek((j + 1))); //get value
-              name.n(0, j);
+              value.Set(name.SubstringFrom((j + 1))); //get value
+              name.KeepRange(0, j);
             } else {
               continue;
             }
@@ -93,9 +93,9 @@ namespace CloudStorage {
         // The first parameter is preceded by '?' and every later one by '&'. For example, two
         // parameters a and b give "?a=1&b=2" after the base address.
         ab.Append(((i > 0) ? ('&') : ('?')));
-        ab.eO(prm.x());
+        ab.AppendUrlEncoded(prm.x());
         ab.Append('=');
-        ab.eO(prm.I());
+        ab.AppendUrlEncoded(prm.I());
       }
     }
 

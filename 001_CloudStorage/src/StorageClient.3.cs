@@ -98,7 +98,7 @@ try
 // With the trash option set, the delete targets the item's /trash path.
 if (options.bE()) {query.Append("/trash");}
 // If-Match is sent only when the options hold a non-empty value for it.
-if (((CharsetHolder)this).W(options.v()) > 0) {headers.I("If-Match: %s\r\n", options.v());}
+if (((CharsetHolder)this).W(options.v()) > 0) {headers.Format("If-Match: %s\r\n", options.v());}
 if (mN(folderId)) {jR("recursive", "true");}
 base.SetOtherHeaders(headers.GetText());
 await this.T(query.GetText(), 6, "");
@@ -129,7 +129,7 @@ else
 {
 TextBuffer2 thumbnailQuery = new TextBuffer2();
 r(A, thumbnailQuery);
-path.I("/thumbnail.%s", thumbnailQuery.GetText());
+path.Format("/thumbnail.%s", thumbnailQuery.GetText());
 W(dcs, thumbnailQuery);
 jR("min_height", thumbnailQuery.GetText());
 jR("min_width", thumbnailQuery.GetText());

@@ -86,7 +86,7 @@ namespace CloudStorage {
             QueryParam Ancestor = (QueryParam)dcc[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
             AncestorRequest.Set(Ancestor.I());
-            AncestorRequest.r("d:", "");
+            AncestorRequest.Replace("d:", "");
             Ancestor.e(AncestorRequest.GetText());
           }
           break;
@@ -210,7 +210,7 @@ namespace CloudStorage {
       int Index;
       // Entries are numbered from 1 in the path.
       for (Index = 1; Index <= EntryCount; Index += 1) {
-        Request.I("/json/entries/[%d]", new object[] {
+        Request.Format("/json/entries/[%d]", new object[] {
             Index}
           );
         Q(Request.GetText(), "/type");

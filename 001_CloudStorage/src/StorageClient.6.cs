@@ -12,13 +12,13 @@ namespace CloudStorage {
 			TextBuffer2 buffer = new TextBuffer2();
 			this.Q(prefix, "/type");
 			buffer.Set(base.I());
-			if (buffer.Z("file_version") || buffer.eQ("file"))
+			if (buffer.EqualsIgnoreCase("file_version") || buffer.StartsWith("file"))
 			{
 				item.ps(0);
 			}
 			else
 			{
-				if (!buffer.Z("folder"))
+				if (!buffer.EqualsIgnoreCase("folder"))
 				{
 					throw new ApiException(600, "Couldn't parse resource; unsupported type.");
 				}
@@ -61,7 +61,7 @@ namespace CloudStorage {
 			// after the type step.
 			if (await this.t(prefix, "/id"))
 			{
-				if (buffer.Z("file_version"))
+				if (buffer.EqualsIgnoreCase("file_version"))
 				{
 					item.py(base.I());
 				}
@@ -206,8 +206,8 @@ namespace CloudStorage {
 				{
 					throw new ApiException(600, "Failed to commit resumable upload.");
 				}
-				page.n(page.eM('[') + 1, page.el(']'));
-				page.x();
+				page.KeepRange(page.IndexOf('[') + 1, page.LastIndexOf(']'));
+				page.Trim();
 				// A comma goes only between pages, so the result never starts with one.
 				if (parts.Length() > 0)
 				{

@@ -245,7 +245,7 @@ namespace CloudStorage
                             BodyBuilder.Set(Owner.dud.r());
                             // An empty object is cleared so that no attributes part is sent when
                             // no field was written.
-                            if (BodyBuilder.Z("{}"))
+                            if (BodyBuilder.EqualsIgnoreCase("{}"))
                             {
                                 BodyBuilder.Clear();
                             }
@@ -299,7 +299,7 @@ namespace CloudStorage
                             Owner.b(null, SessionBody.GetText(), UseSha1, true, DigestBuilder);
                             // The digest header must match the SHA digest of the full content or
                             // the commit is rejected.
-                            RequestHeaders.I("Digest: sha=%s\r\n", new object[] { DigestBuilder.GetText() });
+                            RequestHeaders.Format("Digest: sha=%s\r\n", new object[] { DigestBuilder.GetText() });
                             // If-Match is added only for a new version with a non-empty value, so
                             // the commit succeeds only while the stored version still matches.
                             if (IsNewVersion && Owner.W(Request.v()) > 0)

@@ -237,7 +237,7 @@ namespace CloudStorage
                 return;
 
             TextBuffer2 message = new TextBuffer2();
-            message.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
+            message.Format("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
             throw new ApiException(604, message.GetText());
         }
 
@@ -440,16 +440,16 @@ namespace CloudStorage
             ExtraBuffer.Set(value);
             // "~" must be escaped before "/", or the "~" in each "~1" would be escaped again to
             // "~01". For example, "a/b~c" becomes "a~1b~0c".
-            ExtraBuffer.r("~", "~0");
-            ExtraBuffer.r("/", "~1");
+            ExtraBuffer.Replace("~", "~0");
+            ExtraBuffer.Replace("/", "~1");
             return ExtraBuffer.GetText();
         }
 
         private string StripResourcePrefix(string id)
         {
             ExtraBuffer.Set(id);
-            if (ExtraBuffer.eb(1) == ':')
-                ExtraBuffer.C(2);
+            if (ExtraBuffer.CharAt(1) == ':')
+                ExtraBuffer.RemoveStart(2);
             return ExtraBuffer.GetText();
         }
 
@@ -486,7 +486,7 @@ namespace CloudStorage
             // reads nothing.
             for (int index = 1; index <= count; index++)
             {
-                path.I("/json/entries/[%d]", new object[] { index });
+                path.Format("/json/entries/[%d]", new object[] { index });
                 ReadEntryMetadata(path.GetText());
             }
         }
@@ -501,8 +501,8 @@ namespace CloudStorage
             parent.Set(base.I());
             // The file_ and folder_ parent prefixes are mapped to the f: and d: forms that
             // IsFileId and IsFolderId test, so parents can be used as resource ids.
-            parent.r("file_", "f:");
-            parent.r("folder_", "d:");
+            parent.Replace("file_", "f:");
+            parent.Replace("folder_", "d:");
 
             this.Q(path, "/$scope");
             scope.Set(base.I());

@@ -24,15 +24,14 @@ namespace CloudStorage {
 		public string GetRaw() { return sb.ToString(); }
 		public int Length() { return sb.Length; }
 		public int GetLength() { return sb.Length; }
-		public char eb(int index) { return sb[index]; }
-		public string ek(int start) { return start >= sb.Length ? "" : sb.ToString(start, sb.Length - start); }
+		public char CharAt(int index) { return sb[index]; }
+		public string SubstringFrom(int start) { return start >= sb.Length ? "" : sb.ToString(start, sb.Length - start); }
 		/// <summary>The text as a number (0 when it is not one).</summary>
-		public long a() { return TextFormat.ParseLong(sb.ToString()); }
-		public long o() { return a(); }
+		public long ToLong() { return TextFormat.ParseLong(sb.ToString()); }
 		/// <summary>The text's UTF-8 bytes.</summary>
 		public byte[] ToBytes() { return Encoding.UTF8.GetBytes(sb.ToString()); }
 		/// <summary>The text after mode 4 (trimmed), as sent in a request.</summary>
-		public string Normalize(int mode) { x(); return sb.ToString(); }
+		public string Normalize(int mode) { Trim(); return sb.ToString(); }
 
 		// ---- set ----
 		public void Set(string text) { sb.Clear(); sb.Append(text); }
@@ -40,19 +39,16 @@ namespace CloudStorage {
 		public void Assign(string text) { Set(text); }
 		public void MakeString(string text) { Set(text); }
 		/// <summary>Sets the text to raw chars (bytes) read as UTF-8.</summary>
-		public void b(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
+		public void SetUtf8FromRaw(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
 		/// <summary>Sets the text to the first count chars of text.</summary>
-		public void a(string text, int count) { Set(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
-		public void eG(TextBuffer2 other) { Set(other == null ? "" : other.GetText()); }
+		public void Set(string text, int count) { Set(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
+		public void CopyFrom(TextBuffer2 other) { Set(other == null ? "" : other.GetText()); }
 		public void AssignBytes(byte[] data) { Set(data == null ? "" : Encoding.UTF8.GetString(data)); }
-		public void I(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
-		public void I(long value) { Set(value.ToString()); }
-		/// <summary>Trims the text (the clients call it on a URL before they split its query).</summary>
-		public void I() { x(); }
+		public void Set(long value) { Set(value.ToString()); }
 		public void Format(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		public void SetFormat(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		/// <summary>Fills the text with count copies of c (used to mask a secret of that length).</summary>
-		public void p(int count, char c) { Set(new string(c, Math.Max(0, count))); }
+		public void Fill(int count, char c) { Set(new string(c, Math.Max(0, count))); }
 		public void Clear() { sb.Clear(); }
 		public void Reset() { sb.Clear(); }
 
@@ -67,23 +63,21 @@ namespace CloudStorage {
 		/// <summary>Appends the first count chars of text.</summary>
 		public void Append(string text, int count) { text = text ?? ""; sb.Append(text, 0, Math.Max(0, Math.Min(count, text.Length))); }
 		public void AppendChar(char c) { sb.Append(c); }
-		public void n(byte[] data) { if (data != null) e(data, data.Length); }
 		public void AppendInt(int value) { sb.Append(value); }
 		public void AppendNumber(long value) { sb.Append(value); }
 		public void AppendEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendUrlEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void CatEncoded(string text) { sb.Append(TextFormat.UrlEncode(text)); }
-		public void eO(string text) { sb.Append(TextFormat.UrlEncode(text)); }
 		public void AppendFormat(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		public void Write(string format, params object[] args) { sb.Append(TextFormat.Printf(format, args)); }
 		public void Write(object value) { sb.Append(value); }
 		/// <summary>Appends count bytes as chars one for one.</summary>
-		public void e(byte[] data, int count) { sb.Append(TextFormat.Raw(data, 0, count)); }
-		public void e(byte[] data) { if (data != null) e(data, data.Length); }
+		public void AppendBytes(byte[] data, int count) { sb.Append(TextFormat.Raw(data, 0, count)); }
+		public void AppendBytes(byte[] data) { if (data != null) AppendBytes(data, data.Length); }
 		/// <summary>Appends the bytes in base64.</summary>
-		public void ep(byte[] data) { if (data != null) sb.Append(Convert.ToBase64String(data)); }
+		public void AppendBase64(byte[] data) { if (data != null) sb.Append(Convert.ToBase64String(data)); }
 		/// <summary>Appends a hex dump of the bytes, 16 to a line.</summary>
-		public void er(byte[] data) {
+		public void AppendHexDump(byte[] data) {
 			if (data == null) return;
 			for (int i = 0; i < data.Length; i += 16) {
 				int n = Math.Min(16, data.Length - i);
@@ -97,40 +91,39 @@ namespace CloudStorage {
 		// ---- search and compare ----
 		public bool Contains(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal) >= 0; }
 		public bool ContainsText(string text) { return sb.ToString().IndexOf(text, StringComparison.OrdinalIgnoreCase) >= 0; }
-		public int ed(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal); }
-		public int b(string text, int start) { return start > sb.Length ? -1 : sb.ToString().IndexOf(text, start, StringComparison.Ordinal); }
-		public int ea(string text) { return sb.ToString().LastIndexOf(text, StringComparison.Ordinal); }
-		public int eM(char c) { return sb.ToString().IndexOf(c); }
-		public int el(char c) { return sb.ToString().LastIndexOf(c); }
-		public bool eQ(string prefix) { return sb.ToString().StartsWith(prefix, StringComparison.Ordinal); }
+		public int IndexOf(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal); }
+		public int IndexOf(string text, int start) { return start > sb.Length ? -1 : sb.ToString().IndexOf(text, start, StringComparison.Ordinal); }
+		public int LastIndexOf(string text) { return sb.ToString().LastIndexOf(text, StringComparison.Ordinal); }
+		public int IndexOf(char c) { return sb.ToString().IndexOf(c); }
+		public int LastIndexOf(char c) { return sb.ToString().LastIndexOf(c); }
+		public bool StartsWith(string prefix) { return sb.ToString().StartsWith(prefix, StringComparison.Ordinal); }
 		public bool EndsWith(string suffix) { return sb.ToString().EndsWith(suffix, StringComparison.Ordinal); }
 		public bool IsEqual(string text) { return sb.ToString() == text; }
-		public bool Z(string text) { return string.Equals(sb.ToString(), text, StringComparison.OrdinalIgnoreCase); }
-		public bool EqualsText(string text) { return Z(text); }
-		public bool Matches(string text) { return Z(text); }
+		public bool EqualsIgnoreCase(string text) { return string.Equals(sb.ToString(), text, StringComparison.OrdinalIgnoreCase); }
+		public bool EqualsText(string text) { return EqualsIgnoreCase(text); }
+		public bool Matches(string text) { return EqualsIgnoreCase(text); }
 
 		// ---- change in place ----
 		/// <summary>Drops the first count chars.</summary>
-		public void C(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
-		public void eX(int start) { C(start); }
+		public void RemoveStart(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
 		/// <summary>Keeps the chars from start up to (not including) end.</summary>
-		public void n(int start, int end) {
+		public void KeepRange(int start, int end) {
 			string s = sb.ToString();
 			start = Math.Max(0, Math.Min(start, s.Length));
 			end = Math.Max(start, Math.Min(end, s.Length));
 			Set(s.Substring(start, end - start));
 		}
 		/// <summary>Cuts the text to length chars.</summary>
-		public void et(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
-		public void x() { Set(sb.ToString().Trim()); }
-		public void Y() { x(); }
+		public void Truncate(int length) { if (length >= 0 && length < sb.Length) sb.Length = length; }
+		/// <summary>Trims the text (the clients call it on a URL before they split its query).</summary>
+		public void Trim() { Set(sb.ToString().Trim()); }
 		/// <summary>Lower case (callers compare lower-cased copies).</summary>
-		public void b() { Set(sb.ToString().ToLowerInvariant()); }
+		public void ToLower() { Set(sb.ToString().ToLowerInvariant()); }
 		/// <summary>Replaces every occurrence of text with replacement (URL placeholders, path separators).</summary>
-		public void r(string text, string replacement) {
+		public void Replace(string text, string replacement) {
 			if (!string.IsNullOrEmpty(text)) sb.Replace(text, replacement ?? "");
 		}
 		/// <summary>URL-decodes the text in place.</summary>
-		public void T() { Set(TextFormat.UrlDecode(sb.ToString())); }
+		public void UrlDecode() { Set(TextFormat.UrlDecode(sb.ToString())); }
 	}
 }

@@ -455,8 +455,8 @@ namespace CloudStorage {
       }
       else {
         output.Clear();
-        output.ep(hash);
-        output.Y();
+        output.AppendBase64(hash);
+        output.Trim();
       }
     }
 
@@ -734,8 +734,8 @@ namespace CloudStorage {
             Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
             Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
           }
-          key.n(keyBytes);
-          iv.n(ivBytes);
+          key.AppendBytes(keyBytes);
+          iv.AppendBytes(ivBytes);
         }
         catch (System.Exception) {
           throw new ApiException(2801, "Error when generating Key and IV.");
@@ -752,9 +752,9 @@ namespace CloudStorage {
         codec.e();
       }
       catch (ApiException) {
-        output.n(CharsetHolder.awa);
+        output.AppendBytes(CharsetHolder.awa);
       }
-      output.n(codec.J());
+      output.AppendBytes(codec.J());
     }
 
     protected internal void CreateLocalFile() {
@@ -810,7 +810,7 @@ namespace CloudStorage {
     protected internal void ValidateOverwrite() {
       if (LocalFileStore.uz() > 0) {
         bool fileExists = new FileInfo(this.GetLocalFilePath()).Y();
-        if (!this.Overwrite && fileExists && StartByte == 0L && (DisableResume || RangeHeader.Length() == 0 || RangeHeader.eQ("0-")))
+        if (!this.Overwrite && fileExists && StartByte == 0L && (DisableResume || RangeHeader.Length() == 0 || RangeHeader.StartsWith("0-")))
           throw new ApiException(608, "LocalFile exists and Overwrite is set to False.");
       }
     }
@@ -825,14 +825,14 @@ namespace CloudStorage {
         long firstByte = StartByte;
         long lastByte = -1L;
         if (RangeHeader.Length() > 0) {
-          int dashIndex = RangeHeader.eM('-');
+          int dashIndex = RangeHeader.IndexOf('-');
           if (dashIndex <= 0) throw new ApiException(202, "The Range property's value is not formatted correctly.");
-          output.eG(RangeHeader);
-          output.n(0, dashIndex);
-          firstByte += output.a();
+          output.CopyFrom(RangeHeader);
+          output.KeepRange(0, dashIndex);
+          firstByte += output.ToLong();
           if (RangeHeader.Length() > dashIndex + 1) {
-            output.Set(RangeHeader.ek(dashIndex + 1));
-            lastByte = output.a();
+            output.Set(RangeHeader.SubstringFrom(dashIndex + 1));
+            lastByte = output.ToLong();
             if (firstByte >= lastByte) throw new ApiException(202, "The StartByte property must be less than the size of the byte range specified by the Range property.");
           }
         }
@@ -846,7 +846,7 @@ namespace CloudStorage {
     }
 
     protected internal void ResumeIfNeeded(bool encrypted) {
-      if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.eQ("0-")) {
+      if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-")) {
         if (!encrypted || !IsEncryptionConfigured()) {
           if (LocalFileStore.uz() > 0) {
             r(true);
@@ -878,7 +878,7 @@ namespace CloudStorage {
         if (DownloadStream != null) base.W((IAuthMethod)new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
         else {
           if (DownloadTempFile.Length() == 0) {
-            if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.eQ("0-"))
+            if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-"))
               throw new ApiException(610, "DownloadTempFile must be specified when resuming download of an encrypted file.");
             GenerateTempPath(DownloadTempFile);
           }
@@ -1417,7 +1417,7 @@ namespace CloudStorage {
       while (parser.o()) {
         part.Set(parser.e());
         if (trimParts) {
-          part.I();
+          part.Trim();
           if (!keepEmpty && part.Length() == 0) {
             continue;
           }
@@ -1435,15 +1435,15 @@ namespace CloudStorage {
 
     public static void SplitPath(string path, TextBuffer2 parentPath, TextBuffer2 lastName, bool folder) {
       parentPath.Set(path);
-      if (folder && parentPath.eQ("/")) {
-        parentPath.C(1);
+      if (folder && parentPath.StartsWith("/")) {
+        parentPath.RemoveStart(1);
       }
-      int index = folder ? parentPath.ed("/") : parentPath.ea("/");
+      int index = folder ? parentPath.IndexOf("/") : parentPath.LastIndexOf("/");
       if (index > -1) {
         if (index < parentPath.Length() - 1) {
-          lastName.Set(parentPath.ek(index + 1));
+          lastName.Set(parentPath.SubstringFrom(index + 1));
         }
-        parentPath.n(0, index);
+        parentPath.KeepRange(0, index);
       }
       else if (!folder) {
         lastName.Set(parentPath.GetText());

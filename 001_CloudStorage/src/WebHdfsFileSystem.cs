@@ -52,7 +52,7 @@ namespace CloudStorage
 		}
 
 		public void SetUserName(String value) {
-			if (!userName.Z(value)) {
+			if (!userName.EqualsIgnoreCase(value)) {
 				userName.Set(value);
 				ApplyAuthMechanism();
 			}
@@ -85,7 +85,7 @@ namespace CloudStorage
 
 		public void SetPassword(String value)
 		{
-			if (!password.Z(value)) {
+			if (!password.EqualsIgnoreCase(value)) {
 				password.Set(value);
 				ApplyAuthMechanism();
 			}
@@ -127,7 +127,7 @@ namespace CloudStorage
 			basePath.Set(value);
 			if (basePath.Length() > 0) {
 				if (basePath.EndsWith("/")) {
-					basePath.n(0, basePath.Length() - 1);
+					basePath.KeepRange(0, basePath.Length() - 1);
 				}
 
 				if (!basePath.Contains("")) {
@@ -142,7 +142,7 @@ namespace CloudStorage
 
 		public void SetServicePrincipal(String value)
 		{
-			if (!servicePrincipal.Z(value)) {
+			if (!servicePrincipal.EqualsIgnoreCase(value)) {
 				servicePrincipal.Set(value);
 				ApplyAuthMechanism();
 			}
@@ -409,9 +409,9 @@ namespace CloudStorage
 				url.Append('/');
 			}
 
-			url.eO(encodedPath.GetText());
+			url.AppendUrlEncoded(encodedPath.GetText());
 
-			url.r("%2F", "/");
+			url.Replace("%2F", "/");
 			AddHeader("op", op);
 		}
 
@@ -424,7 +424,7 @@ namespace CloudStorage
 			result.Append(path);
 
 			if (result.Length() > 1 && result.EndsWith("/")) {
-				result.n(0, result.Length() - 1);
+				result.KeepRange(0, result.Length() - 1);
 			}
 		}
 
@@ -498,9 +498,9 @@ namespace CloudStorage
 			status.W(normalizedPath.GetText());
 
 			if (normalizedPath.Length() > 1) {
-				int slash = normalizedPath.el('/');
+				int slash = normalizedPath.LastIndexOf('/');
 				if (slash > -1) {
-					normalizedPath.C(slash + 1);
+					normalizedPath.RemoveStart(slash + 1);
 					status.H(normalizedPath.GetText());
 				}
 			}
@@ -575,7 +575,7 @@ namespace CloudStorage
 			for (index = 1; index <= count; index++)
 			{
 				FileStatus status = new FileStatus();
-				itemPath.I("/json/FileStatuses/FileStatus/[%d]", index);
+				itemPath.Format("/json/FileStatuses/FileStatus/[%d]", index);
 
 				await FillFileStatusAsync(itemPath.GetText(), status);
 
@@ -758,7 +758,7 @@ namespace CloudStorage
 
 		private void BuildRequestUrl(String url, TextBuffer2 result) {
 			result.Set(url);
-			result.I();
+			result.Trim();
 			if (useLocationUrl)
 				return;
 
@@ -767,22 +767,22 @@ namespace CloudStorage
 			}
 			this.AddRequestParams(false);
 
-			int queryStart = result.eM('?');
+			int queryStart = result.IndexOf('?');
 			if (queryStart > -1) {
 				StringList2 pairs = new StringList2();
-				ParseValues(result.ek(queryStart + 1), "&", pairs);
-				result.n(0, queryStart);
+				ParseValues(result.SubstringFrom(queryStart + 1), "&", pairs);
+				result.KeepRange(0, queryStart);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
 				for (int index = 0; index < pairs.U(); index++) {
 					name.Set(pairs.U(index));
-					int equals = name.eM('=');
+					int equals = name.IndexOf('=');
 					if (equals < 0 || equals >= name.Length() - 1) {
 						value.Clear();
 					}
 					else if (equals > 0) {
-						value.Set(name.ek(equals + 1));
-						name.n(0, equals);
+						value.Set(name.SubstringFrom(equals + 1));
+						name.KeepRange(0, equals);
 					}
 					else {
 						continue;
@@ -794,9 +794,9 @@ namespace CloudStorage
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				result.Append(index > 0 ? '&' : '?');
-				result.eO(param.x());
+				result.AppendUrlEncoded(param.x());
 				result.Append('=');
-				result.eO(param.I());
+				result.AppendUrlEncoded(param.I());
 			}
 		}
 
@@ -838,7 +838,7 @@ namespace CloudStorage
 				due.p(response.GetText());
 				await due.LP();
 				due.C("/json/RemoteException/exception");
-				message.I("Server Error [%s]", I());
+				message.Format("Server Error [%s]", I());
 				if (await l("/json/RemoteException/message")) {
 					message.Append(": ");
 					message.Append(I());

@@ -417,8 +417,8 @@ namespace CloudStorage {
         private void ValidatePath(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) {
             TextBuffer2 text = new TextBuffer2();
             text.Set(value);
-            if (text.Length() > 0 && text.eb(text.Length() - 1) == '/') {
-                text.n(0, text.Length() - 1);
+            if (text.Length() > 0 && text.CharAt(text.Length() - 1) == '/') {
+                text.KeepRange(0, text.Length() - 1);
             }
             bool valid = (allowEmpty && text.Length() == 0)
                 || (allowIdPath && IsIdPath(text.GetText()))
@@ -432,7 +432,7 @@ namespace CloudStorage {
                 // result has to pass IsValidPath. On failure, output is cleared again so no
                 // half-built path is left in it.
                 if (allowRelative && text.Length() > 0) {
-                    if (!(text.eb(0) == '/')) {
+                    if (!(text.CharAt(0) == '/')) {
                         output.Set("/");
                     }
                     output.Append(text.GetText());
@@ -441,7 +441,7 @@ namespace CloudStorage {
                 }
                 // The message quotes the caller's original value, not the trimmed copy. When the
                 // relative route was not tried, output is left as the caller passed it.
-                text.I("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
+                text.Format("Invalid value \"%s\" provided for the '%s' parameter.", new object[] { value, parameterName });
                 throw new ApiException(604, text.GetText());
             }
         }
@@ -608,7 +608,7 @@ namespace CloudStorage {
         }
         private void BuildRequestUrl(string url, TextBuffer2 output) {
             output.Set(url);
-            output.I();
+            output.Trim();
             // While rawRequest is set, the url is used as given: search filters are not registered
             // and its query string is not rebuilt. ResetTransferState clears the flag.
             if (rawRequest) return;
@@ -620,17 +620,17 @@ namespace CloudStorage {
             }
             // The query string after the '?' is split on '&'. The url is then cut back to its part
             // before '?' and rebuilt below from the collected parameters.
-            queryStart = output.eM('?');
+            queryStart = output.IndexOf('?');
             if (queryStart > -1) {
                 StringList2 parts = new StringList2();
-                a(output.ek(queryStart + 1), "&", parts);
-                output.n(0, queryStart);
+                a(output.SubstringFrom(queryStart + 1), "&", parts);
+                output.KeepRange(0, queryStart);
                 TextBuffer2 name = new TextBuffer2();
                 TextBuffer2 value = new TextBuffer2();
                 int partIndex = 0;
                 while (partIndex < parts.U()) {
                     name.Set(parts.U(partIndex));
-                    int separator = name.eM('=');
+                    int separator = name.IndexOf('=');
                     // A part with no '=', or whose '=' is its last character, is registered whole
                     // as the name with an empty value. A part beginning with '=' matches neither
                     // branch and is dropped.
@@ -638,8 +638,8 @@ namespace CloudStorage {
                         value.Clear();
                         jR(name.GetText(), value.GetText());
                     } else if (separator > 0) {
-                        value.Set(name.ek(separator + 1));
-                        name.n(0, separator);
+                        value.Set(name.SubstringFrom(separator + 1));
+                        name.KeepRange(0, separator);
                         jR(name.GetText(), value.GetText());
                     }
                     partIndex++;
@@ -650,9 +650,9 @@ namespace CloudStorage {
             for (int index = 0; index < icp.Count; index++) {
                 QueryParam param = (QueryParam)icp[index];
                 output.Append(index > 0 ? '&' : '?');
-                output.eO(param.x());
+                output.AppendUrlEncoded(param.x());
                 output.Append('=');
-                output.eO(param.I());
+                output.AppendUrlEncoded(param.I());
             }
         }
         protected internal override void ResetTransferState() {
