@@ -37,7 +37,7 @@ namespace CloudStorage {
 
 		public string ClientIdValue()
 		{
-			return clientId.M();
+			return clientId.GetText();
 		}
 
 		public void SetClientId(string value)
@@ -47,7 +47,7 @@ namespace CloudStorage {
 
 		public string ClientSecretValue()
 		{
-			return this.clientSecret.M();
+			return this.clientSecret.GetText();
 		}
 
 		public void SetClientSecret(string value)
@@ -56,7 +56,7 @@ namespace CloudStorage {
 		}
 		public string RedirectUriValue()
 		{
-			return redirectUri.M();
+			return redirectUri.GetText();
 		}
 
 		public void SetRedirectUri(string value)
@@ -66,7 +66,7 @@ namespace CloudStorage {
 
 		public string ScopeValue()
 		{
-			return this.scope.M();
+			return this.scope.GetText();
 		}
 
 		public void SetScope(string value)
@@ -90,7 +90,7 @@ namespace CloudStorage {
 
 		public string AudienceValue()
 		{
-			return audience.M();
+			return audience.GetText();
 		}
 
 		public void SetAudience(string value)
@@ -100,7 +100,7 @@ namespace CloudStorage {
 
 		public string UsernameValue()
 		{
-			return username.M();
+			return username.GetText();
 		}
 
 		public void SetUsername(string value)
@@ -109,7 +109,7 @@ namespace CloudStorage {
 		}
 		public string PasswordValue()
 		{
-			return password.M();
+			return password.GetText();
 		}
 
 		public void SetPassword(string value)
@@ -119,7 +119,7 @@ namespace CloudStorage {
 
 		public string RealmValue()
 		{
-			return realm.M();
+			return realm.GetText();
 		}
 
 		public void SetRealm(string value)
@@ -129,7 +129,7 @@ namespace CloudStorage {
 
 		public string IssuerValue()
 		{
-			return this.issuer.M();
+			return this.issuer.GetText();
 		}
 
 		public void SetIssuer(string value)

@@ -121,7 +121,7 @@ namespace CloudStorage {
 		}
 
 		public string GetAccessKey () {
-			return accessKey.M ();
+			return accessKey.GetText ();
 		}
 
 		public void SetAccessKey (string value) {
@@ -133,7 +133,7 @@ namespace CloudStorage {
 		}
 
 		public string GetAccount () {
-			return account.M ();
+			return account.GetText ();
 		}
 
 		public void SetAccount (string value) {
@@ -141,7 +141,7 @@ namespace CloudStorage {
 		}
 
 		public string GetApiVersion () {
-			return apiVersion.M ();
+			return apiVersion.GetText ();
 		}
 
 		public void SetApiVersion (string value) {
@@ -149,7 +149,7 @@ namespace CloudStorage {
 		}
 
 		public string GetAuthorization () {
-			return authorization.M ();
+			return authorization.GetText ();
 		}
 
 		public void SetAuthorization (string value) {
@@ -169,7 +169,7 @@ namespace CloudStorage {
 		}
 
 		public string GetDelimiter () {
-			return delimiter.M ();
+			return delimiter.GetText ();
 		}
 
 		public void SetDelimiter (string value) {
@@ -177,7 +177,7 @@ namespace CloudStorage {
 		}
 
 		public string GetBlobMarker () {
-			return blobMarker.M ();
+			return blobMarker.GetText ();
 		}
 
 		public void SetBlobMarker (string value) {
@@ -189,7 +189,7 @@ namespace CloudStorage {
 		}
 
 		public string GetContainer () {
-			return container.M ();
+			return container.GetText ();
 		}
 
 		/// <summary>
@@ -206,7 +206,7 @@ namespace CloudStorage {
 		}
 
 		public string GetContainerMarker () {
-			return containerMarker.M ();
+			return containerMarker.GetText ();
 		}
 
 		public void SetContainerMarker (string value) {
@@ -214,7 +214,7 @@ namespace CloudStorage {
 		}
 
 		public string GetEndpoint () {
-			return endpoint.M ();
+			return endpoint.GetText ();
 		}
 
 		/// <summary>
@@ -232,7 +232,7 @@ namespace CloudStorage {
 		}
 
 		public string GetLeaseId () {
-			return leaseId.M ();
+			return leaseId.GetText ();
 		}
 
 		public void SetLeaseId (string value) {
@@ -254,7 +254,7 @@ namespace CloudStorage {
 		}
 
 		public string GetResponseHeaders () {
-			return this.otherHeaders.M ();
+			return this.otherHeaders.GetText ();
 		}
 
 		public void SetResponseHeaders (string value) {
@@ -266,7 +266,7 @@ namespace CloudStorage {
 		}
 
 		public string GetPrefix () {
-			return prefix.M ();
+			return prefix.GetText ();
 		}
 
 		public void SetPrefix (string value) {
@@ -278,7 +278,7 @@ namespace CloudStorage {
 		}
 
 		public string GetRange () {
-			return R.M ();
+			return R.GetText ();
 		}
 
 		public void SetRange (string value) {
@@ -286,7 +286,7 @@ namespace CloudStorage {
 		}
 
 		public string GetSharedAccessSignature () {
-			return sharedAccessSignature.M ();
+			return sharedAccessSignature.GetText ();
 		}
 
 		public long GetSimpleUploadLimit () {
@@ -300,7 +300,7 @@ namespace CloudStorage {
 		}
 
 		public string GetSnapshot () {
-			return this.snapshot.M ();
+			return this.snapshot.GetText ();
 		}
 
 		public void SetSnapshot (string value) {
@@ -382,19 +382,19 @@ namespace CloudStorage {
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).LV ();
 			} else if (setting.l ("BlockListStringSeparator")) {
-				if (setting.p ()) return blockListSeparator.M ();
+				if (setting.p ()) return blockListSeparator.GetText ();
 				blockListSeparator.Set (setting.e ());
 			} else if (setting.l ("CopyId") && setting.p ()) {
-				return this.copyId.M ();
+				return this.copyId.GetText ();
 			} else if (setting.l ("CopyProgress") && setting.p ()) {
-				return copyProgress.M ();
+				return copyProgress.GetText ();
 			} else if (setting.l ("CopyStatus") && setting.p ()) {
-				return this.copyStatus.M ();
+				return this.copyStatus.GetText ();
 			} else if (setting.l ("CopySourceURL")) {
-				if (setting.p ()) return copySourceUrl.M ();
+				if (setting.p ()) return copySourceUrl.GetText ();
 				copySourceUrl.Set (setting.e ());
 			} else if (setting.l ("CopyStatusDesc") && setting.p ()) {
-				return copyStatusDesc.M ();
+				return copyStatusDesc.GetText ();
 			} else if (setting.l ("EncodeBlockIds")) {
 				if (setting.p ()) return this.encodeBlockIds ? "True" : "False";
 				this.encodeBlockIds = setting.g ();
@@ -402,7 +402,7 @@ namespace CloudStorage {
 				if (setting.p ()) return GetEndpoint ();
 				this.SetEndpoint (setting.e ());
 			} else if (setting.l ("IfMatch")) {
-				if (setting.p ()) return ifMatch.M ();
+				if (setting.p ()) return ifMatch.GetText ();
 				ifMatch.Set (setting.e ());
 			} else if (setting.l ("IncludeSnapshots")) {
 				if (setting.p ()) return includeSnapshots ? "True" : "False";
@@ -434,7 +434,7 @@ namespace CloudStorage {
 			} else if (setting.l ("PrefixCount") && setting.p ()) {
 				return this.prefixList.x ().ToString () ?? "";
 			} else if (setting.l ("PreviousSnapshot")) {
-				if (setting.p ()) return previousSnapshot.M ();
+				if (setting.p ()) return previousSnapshot.GetText ();
 				previousSnapshot.Set (setting.e ());
 			} else if (setting.l ("SendMetadata")) {
 				if (setting.p ()) return sendMetadata ? "True" : "False";
@@ -449,7 +449,7 @@ namespace CloudStorage {
 				if (setting.p ()) return sendMetadataOnSnapshot ? "True" : "False";
 				sendMetadataOnSnapshot = setting.g ();
 			} else if (setting.l ("SharedAccessSignature")) {
-				if (setting.p ()) return sharedAccessSignature.M ();
+				if (setting.p ()) return sharedAccessSignature.GetText ();
 				sharedAccessSignature.Set (setting.e ());
 			} else if (setting.l ("SimpleUploadLimit")) {
 				if (setting.p ()) return GetSimpleUploadLimit ().ToString () ?? "";
@@ -458,7 +458,7 @@ namespace CloudStorage {
 				if (setting.p ()) return GetStorePrefixList () ? "True" : "False";
 				this.SetStorePrefixList (setting.g ());
 			} else if (setting.l ("DateFormat")) {
-				if (setting.p ()) return dateFormat.M ();
+				if (setting.p ()) return dateFormat.GetText ();
 				dateFormat.Set (setting.e ());
 			} else if (oauth != null && oauth.IsUnknownProperty (setting)) {
 				return oauth.ProcessSetting (setting);
@@ -475,12 +475,12 @@ namespace CloudStorage {
 			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
 			JB (copyIdValue, "CopyId must be specified when calling this method.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), destBlob, url);
+			this.BuildUrl (container.GetText (), destBlob, url);
 			Jm ("comp", "copy");
 			Jm ("copyid", copyIdValue);
 			this.q ("x-ms-copy-action", "abort");
-			JY ("x-ms-lease-id", leaseId.M ());
-			a (url.M (), 5, "");
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			a (url.GetText (), 5, "");
 		}
 
 		public void AddBlockToList (string id, int blockListType) {
@@ -507,11 +507,11 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.Z (appendBlob, "AppendBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), appendBlob, url);
+			this.BuildUrl (container.GetText (), appendBlob, url);
 			Jm ("comp", "appendblock");
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
-			UploadData (url.M (), false);
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
+			UploadData (url.GetText (), false);
 		}
 
 		public void FlushLogs () {
@@ -530,15 +530,15 @@ namespace CloudStorage {
 			if (pageCount < 1) throw new ServiceException (202, "PageCount must be greater than or equal to 1.");
 			TextBuffer url = new TextBuffer ();
 			long end = byteOffset + pageCount * 512 - 1;
-			this.BuildUrl (container.M (), pageBlob, url);
+			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "page");
 			this.q ("x-ms-page-write", "clear");
 			rdf.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
-			this.q ("x-ms-range", rdf.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			this.q ("x-ms-range", rdf.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -556,7 +556,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 
 			if (copySourceUrl.Length () > 0) {
-				this.q ("x-ms-copy-source", copySourceUrl.M ());
+				this.q ("x-ms-copy-source", copySourceUrl.GetText ());
 			} else {
 				// The source URL is always built with https, whatever UseHttps is set to. The
 				// setting is restored in finally, so a failure in BuildUrl cannot leave it
@@ -564,24 +564,24 @@ namespace CloudStorage {
 				bool oldUseHttps = useHttps;
 				useHttps = true;
 				try {
-					this.BuildUrl (container.M (), srcBlob, url);
+					this.BuildUrl (container.GetText (), srcBlob, url);
 				} finally {
 					useHttps = oldUseHttps;
 				}
 				if (this.snapshot.Length () > 0) {
 					url.Append ("?snapshot=" );
-					url.AppendUrlEncoded (this.snapshot.M ());
+					url.AppendUrlEncoded (this.snapshot.GetText ());
 				}
 
-				this.q ("x-ms-copy-source", url.M ());
+				this.q ("x-ms-copy-source", url.GetText ());
 			}
 
 			// DestContainer, when given, overrides the Container property for the destination
 			// only. The source still uses Container.
-			rdf.Set (((StringUtil) this).I (destContainer) > 0 ? destContainer : container.M ());
+			rdf.Set (((StringUtil) this).I (destContainer) > 0 ? destContainer : container.GetText ());
 			rdf.Trim ();
-			this.BuildUrl (rdf.M (), destBlob, url);
-			JY ("x-ms-lease-id", leaseId.M ());
+			this.BuildUrl (rdf.GetText (), destBlob, url);
+			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (sendMetadataOnCopy) {
 				this.AddMetadataHeaders (metadata);
 			}
@@ -590,12 +590,12 @@ namespace CloudStorage {
 			if (! rcr) {
 				this.q ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.M ());
+				JY ("If-Match", ifMatch.GetText ());
 			}
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 			ReadCopyHeaders ();
-			return this.copyStatus.EqualsIgnoreCase ("pending") ? this.copyId.M () : "";
+			return this.copyStatus.EqualsIgnoreCase ("pending") ? this.copyId.GetText () : "";
 		}
 
 		/// <summary>
@@ -620,7 +620,7 @@ namespace CloudStorage {
 					message.Set ("When performing a direct upload,  upload data size cannot be greater than ");
 					message.Append (5L);
 					message.Append (" GB.");
-					throw new ServiceException (202, message.M ());
+					throw new ServiceException (202, message.GetText ());
 				}
 
 				// If bytes were already sent in blocks by an earlier attempt, that upload resumes
@@ -631,10 +631,10 @@ namespace CloudStorage {
 				}
 			}
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			BlobTypeToString (blobType, rdf);
-			this.q ("x-ms-blob-type", rdf.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
+			this.q ("x-ms-blob-type", rdf.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (blobType == 1) {
 				base.Z ("x-ms-blob-content-length", pageBlobSize);
 			}
@@ -647,7 +647,7 @@ namespace CloudStorage {
 			if (! rcr) {
 				this.q ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.M ());
+				JY ("If-Match", ifMatch.GetText ());
 			}
 
 			if (blobType == 0) {
@@ -655,14 +655,14 @@ namespace CloudStorage {
 				// request is sent without the data and the content then goes up in blocks. With a
 				// limit of -1, the direct path is always taken.
 				if (dataSize > simpleUploadLimit && ! (simpleUploadLimit == - 1)) {
-					a (url.M (), 5, "");
+					a (url.GetText (), 5, "");
 					UploadInBlocks (blob, dataSize);
 				} else {
-					UploadData (url.M (), true);
+					UploadData (url.GetText (), true);
 				}
 
 			} else {
-				a (url.M (), 5, "");
+				a (url.GetText (), 5, "");
 			}
 
 		}
@@ -670,27 +670,27 @@ namespace CloudStorage {
 		public void CreateContainer () {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		public string CreateSnapshot (string blob) {
 			CheckContainer ();
 			this.Z (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "snapshot");
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			if (sendMetadataOnSnapshot) {
 				this.AddMetadataHeaders (metadata);
 			}
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 			return eO ("x-ms-snapshot");
 		}
 
@@ -704,26 +704,26 @@ namespace CloudStorage {
 			this.Z (blob, "Blob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			this.BuildUrl (container.GetText (), blob, url);
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.M ());
+				Jm ("snapshot", this.snapshot.GetText ());
 			} else if (! (deleteAction < 1)) {
 				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
 			}
 
-			a (url.M (), 6, "");
+			a (url.GetText (), 6, "");
 		}
 
 		public void DeleteContainer () {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
-			a (url.M (), 6, "");
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
+			a (url.GetText (), 6, "");
 		}
 
 		public void DownloadBlob (string blob) {
@@ -731,17 +731,17 @@ namespace CloudStorage {
 			this.Z (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			TextBuffer range = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
-			JV ("snapshot", this.snapshot.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			this.BuildUrl (container.GetText (), blob, url);
+			JV ("snapshot", this.snapshot.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			eG (range);
-			JY ("x-ms-range", range.M ());
+			JY ("x-ms-range", range.GetText ());
 
 			try {
 				eJ (true);
 				eu (true);
-				this.AL (url.M (), 1, "", false);
+				this.AL (url.GetText (), 1, "", false);
 			} finally {
 				this.mA ();
 			}
@@ -756,12 +756,12 @@ namespace CloudStorage {
 		public void FetchBlobProperties (string blob) {
 			CheckContainer ();
 			this.Z (blob, "Blob must be specified when calling this method.", true);
-			JY ("If-Match", ifMatch.M ());
+			JY ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () == 0) {
-				JY ("x-ms-lease-id", leaseId.M ());
+				JY ("x-ms-lease-id", leaseId.GetText ());
 			}
 			BlobItem item = new BlobItem ();
-			this.FetchBlobHeaders (blob, this.snapshot.M (), item);
+			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
 			ReadCopyHeaders ();
 			appendedBlockCount = o (eO ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
@@ -772,7 +772,7 @@ namespace CloudStorage {
 			MetadataEntry2 entry = null;
 			for (int i = 0; i < metadata.Count; i ++) {
 				entry = (MetadataEntry2) metadata [i];
-				FireMetadataList (container.M (), item.Ln (), item.LU (), entry.v (), entry.e ());
+				FireMetadataList (container.GetText (), item.Ln (), item.LU (), entry.v (), entry.e ());
 			}
 
 		}
@@ -780,11 +780,11 @@ namespace CloudStorage {
 		public int GetContainerAccessPolicy () {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.M ());
-			a (url.M (), 1, "");
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			a (url.GetText (), 1, "");
 			signedIdentifiers.Clear ();
 			ParseSignedIdentifiers ();
 			return this.ParsePublicAccess (eO ("x-ms-blob-public-access"));
@@ -793,12 +793,12 @@ namespace CloudStorage {
 		public void FetchContainerProperties () {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.M ());
-			a (url.M (), 3, "");
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			a (url.GetText (), 3, "");
 			ContainerItem item = new ContainerItem ();
-			ReadContainerHeaders (container.M (), item);
+			ReadContainerHeaders (container.GetText (), item);
 			containers.Clear ();
 			metadata.Clear ();
 			containers.Add ((object) item);
@@ -819,8 +819,8 @@ namespace CloudStorage {
 		/// </summary>
 		public string CreateSharedAccessSignature (string blob, string permissions, string startTime, string expiryTime) {
 			CheckContainer ();
-			JB (account.M (), "The Account property must be set before calling this method.");
-			JB (accessKey.M (), "The AccessKey property must be set before calling this method.");
+			JB (account.GetText (), "The Account property must be set before calling this method.");
+			JB (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
 			int identifierIndex = Jg (this.queryParameters, "si");
 			if (identifierIndex < 0 || ((StringUtil) this).I (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
 				JB (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
@@ -830,13 +830,13 @@ namespace CloudStorage {
 			rdf.Clear ();
 			try {
 				TextBuffer resource = new TextBuffer ();
-				Jm ("sv", apiVersion.M ());
+				Jm ("sv", apiVersion.GetText ());
 				JV ("sp", permissions);
 				JV ("st", startTime);
 				JV ("se", expiryTime);
 				if (((StringUtil) this).I (blob) > 0) {
 					if (this.snapshot.Length () > 0) {
-						Jm ("snapshot", this.snapshot.M ());
+						Jm ("snapshot", this.snapshot.GetText ());
 						Jm ("sr", "bs");
 					} else {
 						Jm ("sr", "b");
@@ -845,7 +845,7 @@ namespace CloudStorage {
 					Jm ("sr", "c");
 				}
 
-				resource.Set (container.M ());
+				resource.Set (container.GetText ());
 				if (((StringUtil) this).I (blob) > 0) {
 					resource.Append ('/');
 					resource.Append (blob);
@@ -854,18 +854,18 @@ namespace CloudStorage {
 				// With true, custom parameters whose name already exists are skipped, so sv, sp,
 				// se and the others set above cannot be overridden before signing.
 				this.AddCustomQueryParameters (true);
-				signer.W (account.M (), accessKey.M ());
-				signer.AB ("blob", resource.M (), rda, rdf);
-				Jm ("sig", rdf.M ());
-				this.BuildUrl (container.M (), blob, resource);
-				BuildRequestUrl (resource.M (), rdf);
+				signer.W (account.GetText (), accessKey.GetText ());
+				signer.AB ("blob", resource.GetText (), rda, rdf);
+				Jm ("sig", rdf.GetText ());
+				this.BuildUrl (container.GetText (), blob, resource);
+				BuildRequestUrl (resource.GetText (), rdf);
 			} finally {
 				// Reset runs even when signing fails, so the parameters added here do not carry
 				// into the next request.
 				ResetRequest ();
 			}
 
-			return rdf.M ();
+			return rdf.GetText ();
 		}
 
 		public void ReservedOperation (string name, string value) {
@@ -884,18 +884,18 @@ namespace CloudStorage {
 			if (leaseAction == 0 && duration != - 1 && (duration < 15 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");
 			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "lease");
 			LeaseActionToString (leaseAction, rdf);
-			this.q ("x-ms-lease-action", rdf.M ());
+			this.q ("x-ms-lease-action", rdf.GetText ());
 			if (((StringUtil) this).I (blob) == 0) {
 				Jm ("restype", "container");
 			} else {
-				JY ("If-Match", ifMatch.M ());
+				JY ("If-Match", ifMatch.GetText ());
 			}
 
 			if (leaseAction >= 1 && ! (leaseAction > 3)) {
-				this.q ("x-ms-lease-id", leaseId.M ());
+				this.q ("x-ms-lease-id", leaseId.GetText ());
 			}
 
 			if (leaseAction == 0 || leaseAction == 2) {
@@ -910,7 +910,7 @@ namespace CloudStorage {
 				this.S ("x-ms-lease-break-period", duration);
 			}
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 			// After the call, LeaseId tracks the lease. Acquire and renew take the Id from the
 			// response, change takes newLeaseId, release clears it, and break leaves it unchanged.
 			if (! (leaseAction > 1)) {
@@ -934,12 +934,12 @@ namespace CloudStorage {
 		public void ListBlobs () {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			Jm ("comp", "list");
-			JV ("marker", blobMarker.M ());
-			JV ("prefix", prefix.M ());
-			JV ("delimiter", delimiter.M ());
+			JV ("marker", blobMarker.GetText ());
+			JV ("prefix", prefix.GetText ());
+			JV ("delimiter", delimiter.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
@@ -956,8 +956,8 @@ namespace CloudStorage {
 			}
 
 			this.T (include, ",", rdf);
-			JV ("include", rdf.M ());
-			a (url.M (), 1, "");
+			JV ("include", rdf.GetText ());
+			a (url.GetText (), 1, "");
 			if (! base.m || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
@@ -978,17 +978,17 @@ namespace CloudStorage {
 			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blockBlob, url);
+			this.BuildUrl (container.GetText (), blockBlob, url);
 			Jm ("comp", "blocklist");
-			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.M ());
+				Jm ("snapshot", this.snapshot.GetText ());
 			} else {
 				BlockListTypeToString (blockListType, true, rdf);
-				Jm ("blocklisttype", rdf.M ());
+				Jm ("blocklisttype", rdf.GetText ());
 			}
 
-			a (url.M (), 1, "");
+			a (url.GetText (), 1, "");
 			ParseBlockList ();
 		}
 
@@ -996,11 +996,11 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl ("", "", url);
 			Jm ("comp", "list");
-			JV ("marker", containerMarker.M ());
-			JV ("prefix", prefix.M ());
+			JV ("marker", containerMarker.GetText ());
+			JV ("prefix", prefix.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			e (listWithMetadata, "include", "metadata");
-			a (url.M (), 1, "");
+			a (url.GetText (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
 			if (! base.m || containerMarker.Length () == 0) {
 				containers.Clear ();
@@ -1017,19 +1017,19 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), pageBlob, url);
+			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "pagelist");
-			JV ("snapshot", this.snapshot.M ());
-			JV ("prevsnapshot", previousSnapshot.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			JV ("snapshot", this.snapshot.GetText ());
+			JV ("prevsnapshot", previousSnapshot.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			if (R.Length () > 0) {
 				rdf.Set ("bytes=");
-				rdf.Append (R.M ());
-				JY ("x-ms-range", rdf.M ());
+				rdf.Append (R.GetText ());
+				JY ("x-ms-range", rdf.GetText ());
 			}
 
-			a (url.M (), 1, "");
+			a (url.GetText (), 1, "");
 			ParsePageList ();
 		}
 
@@ -1038,7 +1038,7 @@ namespace CloudStorage {
 			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			JB (blockId, "BlockId must be specified when calling this method.");
 			PutBlock (blockBlob, blockId, rdf, null);
-			return rdf.M ();
+			return rdf.GetText ();
 		}
 
 		/// <summary>
@@ -1061,10 +1061,10 @@ namespace CloudStorage {
 				TextBuffer savedHeaders = new TextBuffer ();
 				BlobItem item = new BlobItem ();
 				ObjectList existingMetadata = new ObjectList ();
-				JY ("If-Match", ifMatch.M ());
+				JY ("If-Match", ifMatch.GetText ());
 				// The caller's extra headers are set aside for the probe request and put back
 				// afterwards. This way the probe does not send them, and they do not leak into it.
-				savedHeaders.eG (this.otherHeaders);
+				savedHeaders.CopyFrom (this.otherHeaders);
 				this.otherHeaders.Clear ();
 				// Any failure of the probe is swallowed, for example when the blob does not exist
 				// yet. In that case item stays empty and the commit uses only the caller's values.
@@ -1074,7 +1074,7 @@ namespace CloudStorage {
 				} catch (Exception) {
 				}
 
-				this.otherHeaders.eG (savedHeaders);
+				this.otherHeaders.CopyFrom (savedHeaders);
 				// If the probe found an existing blob whose type is not 0 (block), the call stops
 				// here. Committing blocks to a page or append blob would fail anyway.
 				if (((StringUtil) this).I (item.Ln ()) > 0 && item.Lh () != 0) {
@@ -1083,19 +1083,19 @@ namespace CloudStorage {
 
 				this.ParseBlockListString (blockListString);
 				TextBuffer url = new TextBuffer ();
-				this.BuildUrl (container.M (), blockBlob, url);
+				this.BuildUrl (container.GetText (), blockBlob, url);
 				Jm ("comp", "blocklist");
 				// The probe's ETag takes precedence over the IfMatch property. The commit then
 				// succeeds only if the blob has not changed since the probe, for example ETag
 				// "0x8D1" from the probe overrides IfMatch "0x8D0".
-				JY ("If-Match", ((StringUtil) this).I (item.LP ()) > 0 ? item.LP () : ifMatch.M ());
+				JY ("If-Match", ((StringUtil) this).I (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
 				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
 				// back. Omitting it would make the commit drop the existing metadata.
 				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
 				// The lease Id is sent only when the probe reports the blob as leased. An unleased
 				// blob is committed without one.
 				if (item.LL ()) {
-					JY ("x-ms-lease-id", leaseId.M ());
+					JY ("x-ms-lease-id", leaseId.GetText ());
 				}
 
 				// The stored content headers are copied only when the caller supplied no
@@ -1123,15 +1123,15 @@ namespace CloudStorage {
 					// directions.
 					if (this.encodeBlockIds) {
 						block.C (rdf);
-						base.v (elementName.M (), rdf.M ());
+						base.v (elementName.GetText (), rdf.GetText ());
 					} else {
-						base.v (elementName.M (), block.p ());
+						base.v (elementName.GetText (), block.p ());
 					}
 				}
 
 				rdo.K ();
 				rdo.o ();
-				a (url.M (), 5, rdo.C ());
+				a (url.GetText (), 5, rdo.C ());
 			} finally {
 				base.N = false;
 				ResetRequest ();
@@ -1145,16 +1145,16 @@ namespace CloudStorage {
 			this.my ();
 			long dataSize = eI (blobData);
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), pageBlob, url);
+			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "page");
 			this.q ("x-ms-page-write", "update");
 			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
 			rdf.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
-			this.q ("x-ms-range", rdf.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			this.q ("x-ms-range", rdf.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 
-			UploadData (url.M (), false);
+			UploadData (url.GetText (), false);
 		}
 
 		/// <summary>
@@ -1166,16 +1166,16 @@ namespace CloudStorage {
 			int method = Y (httpMethod, 1);
 			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			if (((StringUtil) this).I (blob) > 0) {
-				JV ("snapshot", this.snapshot.M ());
+				JV ("snapshot", this.snapshot.GetText ());
 			}
 
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			H (false, - 1L, false);
 
-			this.AL (url.M (), method, body, false);
+			this.AL (url.GetText (), method, body, false);
 			this.W (blobData, false);
 			if (base.n ()) {
 				TextBuffer response = new TextBuffer ();
@@ -1192,10 +1192,10 @@ namespace CloudStorage {
 			CheckContainer ();
 			if (publicAccess < 0 || publicAccess > 2) throw new ServiceException (202, "PublicAccess must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), "", url);
+			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (publicAccess > 0) {
 				this.q ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
 			}
@@ -1216,16 +1216,16 @@ namespace CloudStorage {
 
 			rdo.K ();
 			rdo.o ();
-			a (url.M (), 5, rdo.C ());
+			a (url.GetText (), 5, rdo.C ());
 		}
 
 		public void UndeleteBlob (string blob) {
 			CheckContainer ();
 			this.Z (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "undelete");
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1241,14 +1241,14 @@ namespace CloudStorage {
 				message.Set ("Could not find an item in the Blob");
 				message.Append ("s collection property");
 				message.Append (" with the specified blob name.");
-				throw new ServiceException (604, message.M ());
+				throw new ServiceException (604, message.GetText ());
 			}
 
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			JY ("x-ms-blob-cache-control", item.M ());
 			JY ("x-ms-blob-content-disposition", item.S ());
 			JY ("x-ms-blob-content-encoding", item.K ());
@@ -1256,21 +1256,21 @@ namespace CloudStorage {
 			JY ("x-ms-blob-content-md5", item.W ());
 			JY ("x-ms-blob-content-type", item.T ());
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		public void SetBlobMetadata (string blob) {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			// An empty blob name targets the container's metadata instead of a blob's.
 			e (((StringUtil) this).I (blob) == 0, "restype", "container");
 			Jm ("comp", "metadata");
-			JY ("x-ms-lease-id", leaseId.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
 
 			this.AddMetadataHeaders (metadata);
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1284,23 +1284,23 @@ namespace CloudStorage {
 			if (sequenceNumAction < 0 || sequenceNumAction > 3) throw new ServiceException (202, "SequenceNumAction must be 0, 1, 2, or 3.");
 			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), pageBlob, url);
+			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.M ());
-			JY ("If-Match", ifMatch.M ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
+			JY ("If-Match", ifMatch.GetText ());
 			if (! (newSize == - 1)) {
 				base.Z ("x-ms-blob-content-length", newSize);
 			}
 
 			if (sequenceNumAction != 0) {
 				this.SequenceNumActionToString (sequenceNumAction, rdf);
-				this.q ("x-ms-sequence-number-action", rdf.M ());
+				this.q ("x-ms-sequence-number-action", rdf.GetText ());
 				if (! (sequenceNumAction < 2)) {
 					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
 				}
 			}
 
-			a (url.M (), 5, "");
+			a (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1317,16 +1317,16 @@ namespace CloudStorage {
 					headerName.Append (entry.v ());
 				}
 
-				this.q (headerName.M (), entry.e ());
+				this.q (headerName.GetText (), entry.e ());
 			}
 		}
 
 		private void BuildUrl (string containerName, string blob, TextBuffer url) {
 			if (account.Length () == 0) throw new ServiceException (603, "Account must be set.");
 			url.Set (useHttps ? "https://" : "http://");
-			url.Append (account.M ());
+			url.Append (account.GetText ());
 			url.Append (".blob");
-			url.Append (endpoint.M ());
+			url.Append (endpoint.GetText ());
 			url.Append ('/');
 			if (((StringUtil) this).I (containerName) > 0) {
 				url.Append (containerName);
@@ -1349,7 +1349,7 @@ namespace CloudStorage {
 		private void ParseBlockListString (string blockListString) {
 			if (((StringUtil) this).I (blockListString) == 0) return;
 			StringList items = new StringList ();
-			g (blockListString, blockListSeparator.M (), items, false, false, true);
+			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
 			if (items.x () == 0) throw new ServiceException (202, "Malformed block list string.");
 			blocks.Clear ();
 			for (int i = 0; i < items.x (); i ++) {
@@ -1386,15 +1386,15 @@ namespace CloudStorage {
 			if (outputFormat.Length () == 0 || value.Length == 0) return value;
 			else {
 				DateValue date = new DateValue (value, inputFormat);
-				return date.Format (outputFormat.M ());
+				return date.Format (outputFormat.GetText ());
 			}
 		}
 
 		protected internal void FetchBlobHeaders (string blob, string snapshotTime, BlobItem item) {
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			JV ("snapshot", snapshotTime);
-			a (url.M (), 3, "");
+			a (url.GetText (), 3, "");
 			ReadBlobHeaders (blob, snapshotTime, item);
 		}
 
@@ -1521,7 +1521,7 @@ namespace CloudStorage {
 			item.o (r ("true", eO ("x-ms-access-tier-inferred")) == 0);
 			item.g (eO ("x-ms-archive-status"));
 			item.K (eO ("Cache-Control"));
-			item.T (container.M ());
+			item.T (container.GetText ());
 			item.W (eO ("Content-Disposition"));
 			item.r (eO ("Content-Encoding"));
 			item.D (eO ("Content-Language"));
@@ -1550,7 +1550,7 @@ namespace CloudStorage {
 		private void ParseBlobList () {
 			TextBuffer containerName = new TextBuffer ();
 			if (! K ("/EnumerationResults", "ContainerName", containerName)) {
-				containerName.eG (container);
+				containerName.CopyFrom (container);
 			}
 
 			base.b ("/EnumerationResults/Blobs");
@@ -1561,100 +1561,100 @@ namespace CloudStorage {
 				if (((StringUtil) this).v ("Blob", a ()) == 0) {
 					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
-					item.T (containerName.M ());
-					if (K (path.M (), "/Properties/AccessTier")) {
+					item.T (containerName.GetText ());
+					if (K (path.GetText (), "/Properties/AccessTier")) {
 						item.Y (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/AccessTierChangeTime")) {
+					if (K (path.GetText (), "/Properties/AccessTierChangeTime")) {
 						item.J (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/AccessTierInferred")) {
+					if (K (path.GetText (), "/Properties/AccessTierInferred")) {
 						item.o (p ());
 					}
 
-					if (K (path.M (), "/Properties/ArchiveStatus")) {
+					if (K (path.GetText (), "/Properties/ArchiveStatus")) {
 						item.g (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Cache-Control")) {
+					if (K (path.GetText (), "/Properties/Cache-Control")) {
 						item.K (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Content-Disposition")) {
+					if (K (path.GetText (), "/Properties/Content-Disposition")) {
 						item.W (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Content-Encoding")) {
+					if (K (path.GetText (), "/Properties/Content-Encoding")) {
 						item.r (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Content-Language")) {
+					if (K (path.GetText (), "/Properties/Content-Language")) {
 						item.D (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Content-Length")) {
+					if (K (path.GetText (), "/Properties/Content-Length")) {
 						item.q (this.Z ());
 					}
 
-					if (K (path.M (), "/Properties/Content-MD5")) {
+					if (K (path.GetText (), "/Properties/Content-MD5")) {
 						item.S (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Content-Type")) {
+					if (K (path.GetText (), "/Properties/Content-Type")) {
 						item.Z (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Creation-Time")) {
+					if (K (path.GetText (), "/Properties/Creation-Time")) {
 						item.JY (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/Etag")) {
+					if (K (path.GetText (), "/Properties/Etag")) {
 						item.JJ (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/LeaseStatus")) {
+					if (K (path.GetText (), "/Properties/LeaseStatus")) {
 						item.Jo (((StringUtil) this).v ("locked", this.S ()) == 0);
 					}
 
-					if (K (path.M (), "/Properties/LeaseDuration")) {
+					if (K (path.GetText (), "/Properties/LeaseDuration")) {
 						item.Jm (((StringUtil) this).v ("infinite", this.S ()) == 0);
 					}
 
-					if (K (path.M (), "/Properties/LeaseState")) {
+					if (K (path.GetText (), "/Properties/LeaseState")) {
 						item.JV (this.ParseLeaseState (this.S ()));
 					}
 
-					if (K (path.M (), "/Properties/RemainingRetentionDays")) {
+					if (K (path.GetText (), "/Properties/RemainingRetentionDays")) {
 						item.JX (base.C ());
 					}
 
-					if (K (path.M (), "/Properties/Last-Modified")) {
+					if (K (path.GetText (), "/Properties/Last-Modified")) {
 						item.Jg (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 					}
 
-					if (K (path.M (), "/Name")) {
+					if (K (path.GetText (), "/Name")) {
 						item.JK (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/x-ms-blob-sequence-number")) {
+					if (K (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
 						item.JB (this.Z ());
 					}
 
-					if (K (path.M (), "/Snapshot")) {
+					if (K (path.GetText (), "/Snapshot")) {
 						item.Jf (this.S ());
 					}
 
-					if (K (path.M (), "/Deleted")) {
+					if (K (path.GetText (), "/Deleted")) {
 						item.Jc (p ());
 					}
 
-					if (K (path.M (), "/Properties/DeletedTime")) {
+					if (K (path.GetText (), "/Properties/DeletedTime")) {
 						item.JT (this.S ());
 					}
 
-					if (K (path.M (), "/Properties/BlobType")) {
+					if (K (path.GetText (), "/Properties/BlobType")) {
 						item.JW (this.ParseBlobType (this.S ()));
 					}
 
@@ -1662,11 +1662,11 @@ namespace CloudStorage {
 					FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
-					if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
+					if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
 						path.Set (base.I ());
 						int metadataCount = base.M ();
 						for (int j = 1; ! (j > metadataCount); j ++) {
-							D (path.M (), j);
+							D (path.GetText (), j);
 							if (((StringUtil) this).v ("x-ms-invalid-name", a ()) != 0) {
 								FireMetadataList (item.a (), item.Ln (), item.LU (), a (), this.S ());
 							}
@@ -1705,8 +1705,8 @@ namespace CloudStorage {
 					e (path, i, "/Name");
 					if (this.encodeBlockIds) {
 						rdf.Set (this.S ());
-						rdf.a ();
-						block.p (rdf.M ());
+						rdf.Base64Decode ();
+						block.p (rdf.GetText ());
 					} else {
 						block.p (this.S ());
 					}
@@ -1745,49 +1745,49 @@ namespace CloudStorage {
 				D ("/EnumerationResults/Containers", i);
 				path.Set (base.I ());
 				ContainerItem item = new ContainerItem ();
-				if (K (path.M (), "/Properties/Etag")) {
+				if (K (path.GetText (), "/Properties/Etag")) {
 					item.x (this.S ());
 				}
 
-				if (K (path.M (), "/Properties/HasImmutabilityPolicy")) {
+				if (K (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
 					item.I (p ());
 				}
 
-				if (K (path.M (), "/Properties/HasLegalHold")) {
+				if (K (path.GetText (), "/Properties/HasLegalHold")) {
 					item.M (p ());
 				}
 
-				if (K (path.M (), "/Properties/LeaseStatus")) {
+				if (K (path.GetText (), "/Properties/LeaseStatus")) {
 					item.H (((StringUtil) this).v ("locked", this.S ()) == 0);
 				}
 
-				if (K (path.M (), "/Properties/LeaseDuration")) {
+				if (K (path.GetText (), "/Properties/LeaseDuration")) {
 					item.C (((StringUtil) this).v ("infinite", this.S ()) == 0);
 				}
 
-				if (K (path.M (), "/Properties/LeaseState")) {
+				if (K (path.GetText (), "/Properties/LeaseState")) {
 					item.K (this.ParseLeaseState (this.S ()));
 				}
 
-				if (K (path.M (), "/Properties/Last-Modified")) {
+				if (K (path.GetText (), "/Properties/Last-Modified")) {
 					item.a (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 				}
 
-				if (K (path.M (), "/Name")) {
+				if (K (path.GetText (), "/Name")) {
 					item.p (this.S ());
 				}
 
-				if (K (path.M (), "/Properties/PublicAccess")) {
+				if (K (path.GetText (), "/Properties/PublicAccess")) {
 					item.T (this.ParsePublicAccess (this.S ()));
 				}
 
 				containers.Add ((object) item);
 				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
-				if (listWithMetadata && K (path.M (), "/Metadata") && base.M () > 0) {
+				if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
 					path.Set (base.I ());
 					int metadataCount = base.M ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
-						D (path.M (), j);
+						D (path.GetText (), j);
 						if (((StringUtil) this).v ("x-ms-invalid-name", a ()) != 0) {
 							FireMetadataList (item.S (), "", "", a (), this.S ());
 						}
@@ -1818,10 +1818,10 @@ namespace CloudStorage {
 				ResponseHeader header = (ResponseHeader) headers [i];
 				headerName.Set (header.b ());
 				if (headerName.StartsWith ("x-ms-meta-")) {
-					headerName.C (10);
+					headerName.RemoveStart (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
-					entry.v (headerName.M ());
+					entry.v (headerName.GetText ());
 					entry.e (header.n ());
 					entries.Add ((object) entry);
 				}
@@ -1853,21 +1853,21 @@ namespace CloudStorage {
 		/// </summary>
 		private void PutBlock (string blob, string blockId, TextBuffer encodedId, ByteBuffer data) {
 			TextBuffer url = new TextBuffer ();
-			this.BuildUrl (container.M (), blob, url);
+			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "block");
 			encodedId.Clear ();
 			if (this.encodeBlockIds) {
-				encodedId.jI (blockId, ((StringUtil) this).I (blockId));
+				encodedId.Set (blockId, ((StringUtil) this).I (blockId));
 			} else {
 				encodedId.Set (blockId);
 			}
 
-			Jm ("blockid", encodedId.M ());
-			JY ("x-ms-lease-id", leaseId.M ());
+			Jm ("blockid", encodedId.GetText ());
+			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (data != null) {
-				SendRequestBody (url.M (), 5, data.v (), data.l (), false);
+				SendRequestBody (url.GetText (), 5, data.v (), data.l (), false);
 			} else {
-				UploadData (url.M (), false);
+				UploadData (url.GetText (), false);
 			}
 
 			// The block is recorded as Uncommitted (1), because it stays uncommitted until
@@ -1890,12 +1890,12 @@ namespace CloudStorage {
 			long dataSize = eI (blobData);
 			if (allowTempFile && (dataSize > 0 || rcy != null) && this.mk ()) {
 				ea (tempFile);
-				AB (tempFile.M (), true, blobData, rcy);
+				AB (tempFile.GetText (), true, blobData, rcy);
 				tempFileCreated = true;
-				dataSize = el (tempFile.M ());
+				dataSize = el (tempFile.GetText ());
 			}
 
-			bool sendBuffer = eh (tempFile.M ());
+			bool sendBuffer = eh (tempFile.GetText ());
 			try {
 				eS (dataSize);
 				if (sendBuffer) {
@@ -1909,7 +1909,7 @@ namespace CloudStorage {
 
 			} finally {
 				this.mH ();
-				if (tempFileCreated) eM (tempFile.M ());
+				if (tempFileCreated) eM (tempFile.GetText ());
 			}
 		}
 
@@ -1935,13 +1935,13 @@ namespace CloudStorage {
 
 					if ((dataSize > 0 || rcy != null) && this.mk ()) {
 						ea (tempFile);
-						AB (tempFile.M (), true, blobData, rcy);
+						AB (tempFile.GetText (), true, blobData, rcy);
 						tempFileCreated = true;
-						dataSize = el (tempFile.M ());
+						dataSize = el (tempFile.GetText ());
 					}
 
 					uploadBlobName.Set (blob);
-					this.q (dataSize, blobData, tempFile.M ());
+					this.q (dataSize, blobData, tempFile.GetText ());
 				}
 
 				// The commit inside this upload sends metadata only when SendMetadata is set, the
@@ -1958,7 +1958,7 @@ namespace CloudStorage {
 				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
 				base.N = false;
 				uploadBlobName.Clear ();
-				if (tempFileCreated) eM (tempFile.M ());
+				if (tempFileCreated) eM (tempFile.GetText ());
 				ResetRequest ();
 			}
 		}
@@ -1979,7 +1979,7 @@ namespace CloudStorage {
 			try {
 				TextBuffer blockId = new TextBuffer ();
 				er (blockId);
-				PutBlock (uploadBlobName.M (), blockId.M (), rdf, buffer);
+				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
 				rct += buffer.l ();
@@ -2012,7 +2012,7 @@ namespace CloudStorage {
 				signature.Set (GetSharedAccessSignature ());
 				int index = signature.IndexOf ('?');
 				if (index > - 1) {
-					signature.C (index + 1);
+					signature.RemoveStart (index + 1);
 				}
 
 				index = url.IndexOf ('?');
@@ -2022,7 +2022,7 @@ namespace CloudStorage {
 					url.Append ("&" );
 				}
 
-				url.Append (signature.M ());
+				url.Append (signature.GetText ());
 			}
 
 		}
@@ -2053,7 +2053,7 @@ namespace CloudStorage {
 						name.KeepRange (0, separator);
 					} else continue;
 
-					Jm (name.M (), value.M ());
+					Jm (name.GetText (), value.GetText ());
 				}
 
 			}
@@ -2077,25 +2077,25 @@ namespace CloudStorage {
 		/// </summary>
 		private void AddRequestHeaders () {
 			TextBuffer line = new TextBuffer ();
-			this.q ("x-ms-version", apiVersion.M ());
+			this.q ("x-ms-version", apiVersion.GetText ());
 			HeaderParser parser = new HeaderParser ();
 			HeaderEntry2 header = null;
-			parser.C (this.otherHeaders.M (), "\r\n");
+			parser.C (this.otherHeaders.GetText (), "\r\n");
 			parser.C (true);
 			while (parser.q ()) {
 				line.Set (parser.p ());
 				int colon = line.IndexOf (':');
 				if (! (colon < 0)) {
 					header = new HeaderEntry2 ();
-					header.p (line.M (), colon);
+					header.p (line.GetText (), colon);
 					line.RemoveStart (colon + 1);
 					line.Trim ();
-					header.Ps (line.M ());
+					header.Ps (line.GetText ());
 					rcz.Add ((object) header);
 				} else if (header != null) {
 					line.Trim ();
 					header.PP (" " );
-					header.PP (line.M ());
+					header.PP (line.GetText ());
 				}
 
 			}
@@ -2114,13 +2114,13 @@ namespace CloudStorage {
 					TextBuffer methodName = new TextBuffer ();
 					TextBuffer signature = new TextBuffer ();
 					J (method, methodName);
-					signer.W (account.M (), accessKey.M ());
-					signer.J (methodName.M (), url, rda, rcz, signature);
-					base.Nj (signature.M ());
+					signer.W (account.GetText (), accessKey.GetText ());
+					signer.J (methodName.GetText (), url, rda, rcz, signature);
+					base.Nj (signature.GetText ());
 				}
 
 			} else {
-				base.Nj (authorization.M ());
+				base.Nj (authorization.GetText ());
 			}
 
 		}
@@ -2136,7 +2136,7 @@ namespace CloudStorage {
 				headers.Append ("\r\n");
 			}
 
-			base.SetOtherHeaders (headers.M ());
+			base.SetOtherHeaders (headers.GetText ());
 		}
 
 		/// <summary>
@@ -2171,9 +2171,9 @@ namespace CloudStorage {
 				// Signing needs the final URL and the complete header list, so this must come
 				// after BuildRequestUrl and AddRequestHeaders. Moving it earlier would sign an
 				// incomplete request.
-				SetAuthorizationHeader (method, requestUrl.M ());
+				SetAuthorizationHeader (method, requestUrl.GetText ());
 				BuildHeaderString ();
-				base.et (requestUrl.M ());
+				base.et (requestUrl.GetText ());
 				this.C (data, 0, length);
 				D (method, flag);
 			} finally {
@@ -2211,9 +2211,9 @@ namespace CloudStorage {
 
 			if (message.Length () > 0) {
 				if (message.Contains ("AuthenticationFailed")) {
-					throw new ServiceException (603, message.M ());
+					throw new ServiceException (603, message.GetText ());
 				} else {
-					throw new ServiceException (600, message.M ());
+					throw new ServiceException (600, message.GetText ());
 				}
 
 			}
@@ -2228,7 +2228,7 @@ namespace CloudStorage {
 			TextBuffer message = new TextBuffer ();
 			base.r ();
 			try {
-				base.f.b (response.M ());
+				base.f.b (response.GetText ());
 				base.f.S ();
 				base.b ("/Error/Code");
 				message.Format ("Server Error [%s]", new object[] {
@@ -2261,9 +2261,9 @@ namespace CloudStorage {
 			}
 
 			if (message.Contains ("AuthenticationFailed")) {
-				throw new ServiceException (603, message.M ());
+				throw new ServiceException (603, message.GetText ());
 			} else {
-				throw new ServiceException (600, message.M ());
+				throw new ServiceException (600, message.GetText ());
 			}
 
 		}

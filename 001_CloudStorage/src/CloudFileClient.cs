@@ -69,7 +69,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string NodeText() 
   {
-    return this.keyPagingToken.M();
+    return this.keyPagingToken.GetText();
   }
   public void SetKeyPagingToken(string value) 
   {
@@ -85,7 +85,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetApplicationKey() 
   {
-    return this.applicationKey.M();
+    return this.applicationKey.GetText();
   }
   public void SetApplicationKey(string value) 
   {
@@ -98,7 +98,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetApplicationKeyId() 
   {
-    return this.applicationKeyId.M();
+    return this.applicationKeyId.GetText();
   }
   public void SetApplicationKeyId(string value) 
   {
@@ -115,7 +115,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetContentType() 
   {
-    return contentType.M();
+    return contentType.GetText();
   }
   public void SetContentType(string value) 
   {
@@ -125,7 +125,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string ChildNodes() 
   {
-    return delimiter.M();
+    return delimiter.GetText();
   }
   public void WriteNull(string value) 
   {
@@ -145,7 +145,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string IsJsonContent() 
   {
-    return this.fileListToken.M();
+    return this.fileListToken.GetText();
   }
   public void SetFileListToken(string value) 
   {
@@ -215,7 +215,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetResponseHeaders() 
   {
-    return responseHeaders.M();
+    return responseHeaders.GetText();
   }
   public void SetResponseHeaders(string value) 
   {
@@ -225,7 +225,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetPartPagingToken() 
   {
-    return partPagingToken.M();
+    return partPagingToken.GetText();
   }
   public void SetPartPagingToken(string value) 
   {
@@ -241,7 +241,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetNamePrefix() 
   {
-    return namePrefix.M();
+    return namePrefix.GetText();
   }
   public void SetNamePrefix(string value) 
   {
@@ -257,7 +257,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetRangeText() 
   {
-    return base.R.M();
+    return base.R.GetText();
   }
   public void SetRangeText(string value) 
   {
@@ -274,18 +274,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   public string GetResumableUploadState() 
   {
     if (nextPartNumber <= 0 || this.largeFileId.Length() == 0) return "";
-    rdf.eG(this.largeFileId);
+    rdf.CopyFrom(this.largeFileId);
     rdf.Append("<#[|]#>");
     rdf.Append(nextPartNumber);
     // The URL and token are written only as a pair, so the setter sees either 2 or 4 fields.
     if (partUploadUrl.Length()  > 0 && this.partUploadAuthToken.Length() > 0)
     {
       rdf.Append("<#[|]#>");
-      rdf.Append(partUploadUrl.M());
+      rdf.Append(partUploadUrl.GetText());
       rdf.Append("<#[|]#>");
-      rdf.Append(this.partUploadAuthToken.M());
+      rdf.Append(this.partUploadAuthToken.GetText());
     }
-    return rdf.M();
+    return rdf.GetText();
   }
   public void SetResumableUploadState(string value) 
   {
@@ -324,7 +324,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetFileVersionToken() 
   {
-    return fileVersionToken.M();
+    return fileVersionToken.GetText();
   }
   public void SetFileVersionToken(string value) 
   {
@@ -343,7 +343,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     if (property.l("APIURL") && property.p())
     {
-      return apiUrl.M();
+      return apiUrl.GetText();
     }
     else if (property.l("APIVersion") && property.p())
     {
@@ -351,7 +351,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("ClientModifiedTime") && property.p())
     {
-      return clientModifiedTime.M();
+      return clientModifiedTime.GetText();
     }
     else if (property.l("ClientModifiedTime") && !property.p())
     {
@@ -359,7 +359,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("DownloadAuthToken") && property.p())
     {
-      return downloadAuthToken.M();
+      return downloadAuthToken.GetText();
     }
     else if (property.l("DownloadAuthToken") && !property.p())
     {
@@ -367,7 +367,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("DownloadURL") && property.p())
     {
-      return downloadUrl.M();
+      return downloadUrl.GetText();
     }
     else if (property.l("DownloadURL") && !property.p())
     {
@@ -383,7 +383,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (property.l("IfRevision") && property.p())
     {
-      return this.ifRevision.M();
+      return this.ifRevision.GetText();
     }
     else if (property.l("IfRevision") && !property.p())
     {
@@ -462,7 +462,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_cancel_large_file", url);
     Jm("fileId", multipartFileId);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
   }
 
 
@@ -485,12 +485,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void Authorize2() 
   {
-    JB(this.applicationKeyId.M(), "The ApplicationKeyId property must be set before calling this method.");
-    JB(this.applicationKey.M(), "The ApplicationKey property must be set before calling this method.");
+    JB(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+    JB(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
 
     QM(0);
-    base.QQ(this.applicationKeyId.M());
-    base.Qd(this.applicationKey.M());
+    base.QQ(this.applicationKeyId.GetText());
+    base.Qd(this.applicationKey.GetText());
     // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
     // key id and key set just before are used instead.
     authContext = -1;
@@ -538,7 +538,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       }
       HeaderWriter.jV();
       HeaderWriter.jR();
-      a(url.M(), 2, HeaderWriter.I());
+      a(url.GetText(), 2, HeaderWriter.I());
     }
     finally
     {
@@ -562,7 +562,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     WriteStringField("destinationBucketId", destBucketId, 2);
     this.WriteRaw("fileName", destFileName);
-    WriteStringField("range", base.R.M(), 2);
+    WriteStringField("range", base.R.GetText(), 2);
 
     // REPLACE is sent only when copying metadata is enabled and there is something to send: a
     // content type, a modified time, or at least one entry. Otherwise the source's metadata is
@@ -571,7 +571,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       this.WriteRaw("metadataDirective", "REPLACE");
       // "b2/x-auto" asks the service to choose the content type when none is set.
-      this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
+      this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
       this.WriteFileInfo("fileInfo", false);
     }
     else 
@@ -579,7 +579,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.WriteRaw("metadataDirective", "COPY");
     }
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -600,9 +600,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     this.WriteRaw("largeFileId", multipartFileId);
     WriteInt("partNumber", partNumber);
-    WriteStringField("range", base.R.M(), 2);
+    WriteStringField("range", base.R.GetText(), 2);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
   }
 
 
@@ -632,7 +632,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     WriteStringField("bucketId", allowedBucketId, 2);
     WriteStringField("namePrefix", allowedPrefix, 2);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
 
     this.SetPath("/json/applicationKeyId");
     rdf.Set(base.NodeText());
@@ -641,7 +641,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     rdf.Append('\n');
     this.SetPath("/json/applicationKey");
     rdf.Append(base.NodeText());
-    return rdf.M();
+    return rdf.GetText();
   }
 
 
@@ -662,7 +662,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("bucketType", bucketType);
     this.WriteFileInfo("bucketInfo", false);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
 
     this.SetPath("/json/bucketId");
     return base.NodeText();
@@ -678,7 +678,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_key", url);
     Jm("applicationKeyId", keyId);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
   }
 
 
@@ -692,7 +692,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_delete_bucket", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
   }
 
 
@@ -718,7 +718,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         Jm("fileName", fileName);
         Jm("fileId", fileIds.H(i));
-        a(url.M(), 1, "");
+        a(url.GetText(), 1, "");
       }
     }
     finally
@@ -748,7 +748,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // from the id first.
       Jm("fileName", info.T());
       Jm("fileId", fileId);
-      a(url.M(), 1, "");
+      a(url.GetText(), 1, "");
     }
     finally
     {
@@ -782,7 +782,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.Z(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
-    url.Set(downloadUrl.M());
+    url.Set(downloadUrl.GetText());
     url.Append("/file/");
     url.AppendUrlEncoded(bucketName);
     url.Append('/');
@@ -791,7 +791,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // main token is kept.
     if (downloadAuthToken.Length() > 0) authContext = 1;
     // The download token takes precedence over the main auth token.
-    DownloadFile(url.M(), downloadAuthToken.Length() > 0 ? downloadAuthToken.M() : authToken.M());
+    DownloadFile(url.GetText(), downloadAuthToken.Length() > 0 ? downloadAuthToken.GetText() : authToken.GetText());
   }
 
 
@@ -804,7 +804,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_download_file_by_id", url);
     Jm("fileId", fileId);
-    DownloadFile(url.M(), authToken.M());
+    DownloadFile(url.GetText(), authToken.GetText());
   }
 
 
@@ -818,7 +818,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     this.SetPath("/json/buckets");
     // An id that matches no bucket returns an empty list, which is turned into a not_found error
@@ -846,7 +846,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("bucketId", allowedBucketId);
     Jm("fileNamePrefix", allowedPrefix);
     JJ("validDurationInSeconds", validityDuration); // Must not be 0.
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     this.SetPath("/json/authorizationToken");
     return base.NodeText();
@@ -881,7 +881,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_hide_file", url);
     Jm("bucketId", bucketId);
     Jm("fileName", fileName);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -896,8 +896,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_keys", url);
     Jm("accountId", accountInfo.p());
     U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
-    JV("startApplicationKeyId", this.keyPagingToken.M());
-    a(url.M(), 1, "");
+    JV("startApplicationKeyId", this.keyPagingToken.GetText());
+    a(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
@@ -923,7 +923,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     JV("bucketId", accountInfo.U());
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     this.buckets.Clear();
     this.ParseBucketList(listWithMetadata, false);
@@ -981,7 +981,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
     H(false, -1L, false);
-    this.AL(url.M(), method, body, false);
+    this.AL(url.GetText(), method, body, false);
     this.W(requestBody, false);
 
     if (base.IsJsonContent())
@@ -1006,10 +1006,10 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     HeaderWriter.jf();
     this.WriteRaw("bucketId", bucketId);
     this.WriteRaw("fileName", fileName);
-    this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
+    this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
     this.WriteFileInfo("fileInfo", false);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -1043,7 +1043,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       WriteLong("ifRevisionIs", this.ifRevision.ToLong());
     }
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
   }
 
 
@@ -1079,11 +1079,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer encodedValue = new TextBuffer();
       GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
       encodedValue.AppendUrlEncoded(fileName);
-      this.q("X-Bz-File-Name", encodedValue.M());
-      base.er(contentType.Length() > 0 ? contentType.M() : "b2/x-auto");
+      this.q("X-Bz-File-Name", encodedValue.GetText());
+      base.er(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
 
       // Set source last modified time from client modified time.
-      JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.M());
+      JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
 
       FileInfoEntry entry = null;
       for (int i = 0; i < metadata.Count; i++) 
@@ -1096,13 +1096,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
         // is.
         encodedValue.AppendUrlEncoded(entry.v());
-        this.q(rdf.M(), encodedValue.M());
+        this.q(rdf.GetText(), encodedValue.GetText());
       }
 
       // This is 2 so that a rejected upload token is reported as 702 instead of clearing the main
       // auth token.
       authContext = 2;
-      UploadSimple(uploadUrl.M(), uploadAuthToken.M(), true);
+      UploadSimple(uploadUrl.GetText(), uploadAuthToken.GetText(), true);
     }
     finally
     {
@@ -1130,7 +1130,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       GetUploadUrl(multipartFileId, true, uploadUrl, uploadAuthToken);
       base.S("X-Bz-Part-Number", partNumber);
       authContext = 2;
-      UploadSimple(uploadUrl.M(), uploadAuthToken.M(), false);
+      UploadSimple(uploadUrl.GetText(), uploadAuthToken.GetText(), false);
     }
     finally
     {
@@ -1151,7 +1151,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     HeaderWriter.jf();
     if (includeModifiedTime)
     {
-      this.WriteRaw("src_last_modified_millis", clientModifiedTime.M());
+      this.WriteRaw("src_last_modified_millis", clientModifiedTime.GetText());
     }
 
     FileInfoEntry entry = null;
@@ -1172,7 +1172,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void BuildApiUrl(string operation, TextBuffer url) 
   {
-    url.Set(apiUrl.M());
+    url.Set(apiUrl.GetText());
     url.Append("/b2api/");
     // The API version here must match the "v2" used in the authorize URL and returned for
     // APIVersion.
@@ -1185,7 +1185,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void DownloadFile(string url, string token) 
   {
     eG(rdf);
-    JY("Range", rdf.M());
+    JY("Range", rdf.GetText());
     try
     {
       eJ(true);
@@ -1204,14 +1204,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   protected internal bool CanAccessFile(string bucketName, string fileName) 
   {
     TextBuffer url = new TextBuffer();
-    url.Set(downloadUrl.M());
+    url.Set(downloadUrl.GetText());
     url.Append("/file/");
     url.AppendUrlEncoded(bucketName);
     url.Append('/');
     url.AppendUrlEncoded(fileName);
     try 
     {
-      a(url.M(), 3, "");
+      a(url.GetText(), 3, "");
       // The HEAD request succeeding means the file can be accessed. Any service error, whatever
       // its cause, is reported as false.
       return true;
@@ -1232,7 +1232,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
     Jm("fileId", fileId);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     this.ParseFileEntry("/json", info);
   }
 
@@ -1255,17 +1255,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("bucketId", bucketId);
     // b2_list_unfinished_large_files names this parameter "namePrefix", while the other two list
     // calls use "prefix".
-    JV(mode == 1 ? "namePrefix" : "prefix", namePrefix.M());
+    JV(mode == 1 ? "namePrefix" : "prefix", namePrefix.GetText());
     switch (mode) 
     {
       case 0:
       {
         BuildApiUrl("b2_list_file_names", url);
-        JV("delimiter", delimiter.M());
+        JV("delimiter", delimiter.GetText());
         U(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
-          Jm("startFileName", this.fileListToken.M());
+          Jm("startFileName", this.fileListToken.GetText());
         }
         break;
       }
@@ -1274,14 +1274,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         BuildApiUrl("b2_list_unfinished_large_files", url);
         if (continuing)
         {
-          Jm("startFileId", this.fileListToken.M());
+          Jm("startFileId", this.fileListToken.GetText());
         }     
         break;
       }
       case 2:
       {
         BuildApiUrl("b2_list_file_versions", url);
-        JV("delimiter", delimiter.M());
+        JV("delimiter", delimiter.GetText());
         U(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
@@ -1290,14 +1290,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // fileVersionToken holds the next file name, optionally joined by "<#[|]#>" to the next
           // file id, as built after the previous page. startFileId is added only when both parts
           // are present.
-          J(fileVersionToken.M(), "<#[|]#>", tokenParts);
+          J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
           Jm("startFileName", tokenParts.H(0));
           e(tokenParts.x() == 2, "startFileId", tokenParts.H(1));
         }
         break;
       }
     }
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     // Discard any pre-existing file list unless iterating with an existing subclass
     // ListFiles instance.
@@ -1366,9 +1366,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       Jm("bucketId", bucketId);
       JJ("maxFileCount", 10000);
       Jm("prefix", fileName);
-      JV("startFileName", startFileName.M());
-      JV("startFileId", startFileId.M());
-      a(url.M(), 1, "");
+      JV("startFileName", startFileName.GetText());
+      JV("startFileId", startFileId.GetText());
+      a(url.GetText(), 1, "");
 
       this.SetPath("/json/files");
       int count = base.ChildCount();
@@ -1405,7 +1405,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
     U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
@@ -1454,7 +1454,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       StringList capabilityList = new StringList();
       WriteChildValues(capabilityList);
       this.T(capabilityList, ",", rdf);
-      accountInfo.PB(rdf.M());
+      accountInfo.PB(rdf.GetText());
     }
     if (base.PathExists("/json/absoluteMinimumPartSize")) 
     {
@@ -1495,29 +1495,29 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       keyPath.Set(base.NodePath());
 
       KeyInfo key = new KeyInfo();
-      if (this.PathExistsWithSuffix(keyPath.M(), "/bucketId")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/bucketId")) 
       {
         key.n(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(keyPath.M(), "/namePrefix")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/namePrefix")) 
       {
         key.D(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(keyPath.M(), "/capabilities")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/capabilities")) 
       {
         WriteChildValues(capabilityList);
         this.T(capabilityList, ",", rdf);
-        key.r(rdf.M());
+        key.r(rdf.GetText());
       }
-      if (this.PathExistsWithSuffix(keyPath.M(), "/expirationTimestamp")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/expirationTimestamp")) 
       {
         key.K(ReadLong());
       }
-      if (this.PathExistsWithSuffix(keyPath.M(), "/applicationKeyId")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/applicationKeyId")) 
       {
         key.e(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(keyPath.M(), "/keyName")) 
+      if (this.PathExistsWithSuffix(keyPath.GetText(), "/keyName")) 
       {
         key.W(base.NodeText());
       }
@@ -1537,31 +1537,31 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       bucketPath.Set(base.NodePath());
 
       BucketInfo bucket = new BucketInfo();
-      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketId")) 
+      if (this.PathExistsWithSuffix(bucketPath.GetText(), "/bucketId")) 
       {
         bucket.l(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketType")) 
+      if (this.PathExistsWithSuffix(bucketPath.GetText(), "/bucketType")) 
       {
         bucket.C(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(bucketPath.M(), "/bucketName")) 
+      if (this.PathExistsWithSuffix(bucketPath.GetText(), "/bucketName")) 
       {
         bucket.q(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(bucketPath.M(), "/revision")) 
+      if (this.PathExistsWithSuffix(bucketPath.GetText(), "/revision")) 
       {
         bucket.F(ReadLong());
       }
       this.buckets.Add(bucket);
       FireBucketList(bucket.e(), bucket.a(), bucket.M(), bucket.l());
 
-      if (withMetadata && this.PathExistsWithSuffix(bucketPath.M(), "/bucketInfo") && base.ChildCount() > 0)
+      if (withMetadata && this.PathExistsWithSuffix(bucketPath.GetText(), "/bucketInfo") && base.ChildCount() > 0)
       {
         // bucketPath is reused for the bucketInfo node. The next iteration sets it again from the
         // bucket's own path.
         bucketPath.Set(base.NodePath());
-        ReadMetadata(bucketPath.M(), bucket.e(), "", storeMetadata ? metadata : null);
+        ReadMetadata(bucketPath.GetText(), bucket.e(), "", storeMetadata ? metadata : null);
       }
     }
   }
@@ -1577,14 +1577,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       filePath.Set(base.NodePath());
 
       B2FileInfo file = new B2FileInfo();
-      this.ParseFileEntry(filePath.M(), file);
+      this.ParseFileEntry(filePath.GetText(), file);
       files.Add(file);
       FireFileList(file.W(), file.T(), file.v(), file.I(), file.H(), file.S(), file.C(), file.q(), file.b());
 
-      if (listWithMetadata && this.PathExistsWithSuffix(filePath.M(), "/fileInfo") && base.ChildCount() > 0)
+      if (listWithMetadata && this.PathExistsWithSuffix(filePath.GetText(), "/fileInfo") && base.ChildCount() > 0)
       {
         filePath.Set(base.NodePath());
-        ReadMetadata(filePath.M(), file.v(), file.W(), null);
+        ReadMetadata(filePath.GetText(), file.v(), file.W(), null);
       }
     }
   }
@@ -1672,23 +1672,23 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       partPath.Set(base.NodePath());
 
       B2PartInfo part = new B2PartInfo();
-      if (this.PathExistsWithSuffix(partPath.M(), "/uploadTimestamp")) 
+      if (this.PathExistsWithSuffix(partPath.GetText(), "/uploadTimestamp")) 
       {
         part.g(ReadLong());
       }
-      if (this.PathExistsWithSuffix(partPath.M(), "/contentMd5") && !IsNull()) 
+      if (this.PathExistsWithSuffix(partPath.GetText(), "/contentMd5") && !IsNull()) 
       {
         part.v(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(partPath.M(), "/partNumber")) 
+      if (this.PathExistsWithSuffix(partPath.GetText(), "/partNumber")) 
       {
         part.H(ReadInt());
       }
-      if (this.PathExistsWithSuffix(partPath.M(), "/contentSha1")) 
+      if (this.PathExistsWithSuffix(partPath.GetText(), "/contentSha1")) 
       {
         part.S(base.NodeText());
       }
-      if (this.PathExistsWithSuffix(partPath.M(), "/contentLength")) 
+      if (this.PathExistsWithSuffix(partPath.GetText(), "/contentLength")) 
       {
         part.g(ReadLong());
       }
@@ -1706,7 +1706,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
     Jm(forPart ? "fileId" : "bucketId", id);
-    a(uploadUrl.M(), 1, "");
+    a(uploadUrl.GetText(), 1, "");
 
     this.SetPath("/json/uploadUrl");
     uploadUrl.Set(base.NodeText());
@@ -1745,21 +1745,21 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         {
           // SHA1 includes this entire buffer regardless of its size.
           ea(sourcePath);
-          AB(sourcePath.M(), true, requestBody, rcy);
+          AB(sourcePath.GetText(), true, requestBody, rcy);
           sourceCreated = true;
-          size = el(sourcePath.M());
+          size = el(sourcePath.GetText());
         }
         // Part URL and token are fetched only when the resume state did not supply both.
         if (partUploadUrl.Length() == 0 || this.partUploadAuthToken.Length() == 0)
         {
-          GetUploadUrl(this.largeFileId.M(), true, partUploadUrl, this.partUploadAuthToken);
+          GetUploadUrl(this.largeFileId.GetText(), true, partUploadUrl, this.partUploadAuthToken);
         }
-        this.q(size, requestBody, sourcePath.M());
+        this.q(size, requestBody, sourcePath.GetText());
       }
-      FinishLargeFile(this.largeFileId.M());
+      FinishLargeFile(this.largeFileId.GetText());
 
       // Return the completed fileId and reset state.
-      rdf.Set(this.largeFileId.M());
+      rdf.Set(this.largeFileId.GetText());
       // After finishing, the resume state is cleared so the next large upload starts a new file,
       // and GetResumableUploadState returns "".
       rct = 0L;
@@ -1767,12 +1767,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       partUploadUrl.Clear();
       this.partUploadAuthToken.Clear();
       this.largeFileId.Clear();
-      return rdf.M();
+      return rdf.GetText();
     }
     finally
     {
       base.N = false;
-      if (sourceCreated) eM(sourcePath.M());
+      if (sourceCreated) eM(sourcePath.GetText());
       ResetRequestState();
     }
   }
@@ -1791,18 +1791,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       // SHA1 includes this entire buffer regardless of its size.
       ea(sourcePath);
-      AB(sourcePath.M(), true, requestBody, rcy);
+      AB(sourcePath.GetText(), true, requestBody, rcy);
       sourceCreated = true;
-      length = el(sourcePath.M());
+      length = el(sourcePath.GetText());
     }
     try 
     {
       eS(length); // HTTP body length.
-      this.ComputeSha1(sourcePath.M(), null, rdf);
-      this.q("X-Bz-Content-Sha1", rdf.M());
+      this.ComputeSha1(sourcePath.GetText(), null, rdf);
+      this.q("X-Bz-Content-Sha1", rdf.GetText());
       base.Nj(uploadAuthToken);
       // An upload with no body still goes out as a POST with an empty body.
-      bool hasBody = eh(sourcePath.M());
+      bool hasBody = eh(sourcePath.GetText());
       if (hasBody)
       {
         SendRequestBody(uploadUrl, 2, requestBody.v(), requestBody.l(), true);
@@ -1815,7 +1815,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     finally
     { 
       this.mH();
-      if (sourceCreated) eM(sourcePath.M());
+      if (sourceCreated) eM(sourcePath.GetText());
     }
   }
 
@@ -1829,7 +1829,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         // SHA1 includes this entire buffer regardless of its size.
         this.ComputeSha1("", part, sha1);
-        this.SendPart(part, sha1.M());
+        this.SendPart(part, sha1.GetText());
       }
       catch (ServiceException ex) 
       {
@@ -1844,8 +1844,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           ResetRequestState();
           // This refreshes partUploadUrl and partUploadAuthToken in place, so parts sent later in
           // the same upload also use the new pair.
-          GetUploadUrl(this.largeFileId.M(), true, partUploadUrl, this.partUploadAuthToken);
-          this.SendPart(part, sha1.M());
+          GetUploadUrl(this.largeFileId.GetText(), true, partUploadUrl, this.partUploadAuthToken);
+          this.SendPart(part, sha1.GetText());
         }
         else throw;
       }
@@ -1862,10 +1862,10 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void SendPart(ByteBuffer part, string sha1) 
   {
     authContext = 3;
-    base.Nj(this.partUploadAuthToken.M());
+    base.Nj(this.partUploadAuthToken.GetText());
     base.S("X-Bz-Part-Number", nextPartNumber);
     this.q("X-Bz-Content-Sha1", sha1);
-    SendRequestBody(partUploadUrl.M(), 2, part.v(), part.l(), true);
+    SendRequestBody(partUploadUrl.GetText(), 2, part.v(), part.l(), true);
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
     // finishing.
@@ -1922,7 +1922,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         {
           continue;
         }
-        Jm(name.M(), value.M());
+        Jm(name.GetText(), value.GetText());
       }
     }
     for (int i = 0; i < rda.Count; i++) 
@@ -1942,7 +1942,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     HeaderParser parser = new HeaderParser();
     HeaderEntry2 header = null;
 
-    parser.C(responseHeaders.M(), "\r\n");
+    parser.C(responseHeaders.GetText(), "\r\n");
     parser.C(true);
     while (parser.q()) 
     {
@@ -1953,17 +1953,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       if (colon >= 0) // New header.
       {
         header = new HeaderEntry2();
-        header.p(line.M(), colon);
+        header.p(line.GetText(), colon);
         line.RemoveStart(colon + 1);
         line.Trim();
-        header.Ps(line.M());
+        header.Ps(line.GetText());
         rcz.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
         line.Trim();
         header.PP(" ");
-        header.PP(line.M());
+        header.PP(line.GetText());
       }
     }
   }
@@ -1981,7 +1981,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       headers.Append(header.n());
       headers.Append("\r\n");
     }
-    base.SetOtherHeaders(headers.M());
+    base.SetOtherHeaders(headers.GetText());
   }
 
 
@@ -1997,13 +1997,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // their own token first.
       if (authContext == 0) 
       {
-        this.Nj(authToken.M());
+        this.Nj(authToken.GetText());
       }
       BuildRequestUrl(url, requestUrl);
       ReadResponseHeaders();
       WriteRequestHeaders();
 
-      et(requestUrl.M());
+      et(requestUrl.GetText());
       this.C(body, 0, length);
 
       D(method, isUpload);
@@ -2046,7 +2046,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.ResetContentWriter();
     try 
     {
-      base.ContentWriter.I(response.M());
+      base.ContentWriter.I(response.GetText());
       base.ContentWriter.jI();
       base.ContentWriter.M("/json/code");
       message.Format("Server Error [%s]", new object[]{base.NodeText()});
@@ -2091,19 +2091,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           break;
         }
       }
-      throw new ServiceException(code, message.M());
+      throw new ServiceException(code, message.GetText());
     }
     // A busy service is also reported as 702, so UploadPartWithRetry fetches a new part URL and
     // resends for this case as well as for a rejected token.
     if (message.Contains("service_unavailable") && message.Contains("busy")) 
     {
-      throw new ServiceException(702, message.M());
+      throw new ServiceException(702, message.GetText());
     }
     if (message.Contains("unauthorized") || message.Contains("unsupported")) 
     {
-      throw new ServiceException(603, message.M());
+      throw new ServiceException(603, message.GetText());
     }
-    throw new ServiceException(600, message.M());
+    throw new ServiceException(600, message.GetText());
   }
 
 

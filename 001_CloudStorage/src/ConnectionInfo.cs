@@ -40,7 +40,7 @@ namespace CloudStorage
 
         public string GetPassword()
         {
-            return this.password.M();
+            return this.password.GetText();
         }
 
         public void SetPassword(string value)
@@ -50,7 +50,7 @@ namespace CloudStorage
 
         public string GetServer()
         {
-            return this.server.M();
+            return this.server.GetText();
         }
 
         public void SetServer(string value)
@@ -60,7 +60,7 @@ namespace CloudStorage
 
         public string GetDatabase()
         {
-            return this.database.M();
+            return this.database.GetText();
         }
 
         public void SetDatabase(string value)
@@ -70,7 +70,7 @@ namespace CloudStorage
 
         public string GetUser()
         {
-            return this.user.M();
+            return this.user.GetText();
         }
 
         public void SetUser(string value)

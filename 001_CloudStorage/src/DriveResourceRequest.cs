@@ -101,11 +101,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public override string GetAccessToken() {
-    return this.accessToken.M();
+    return this.accessToken.GetText();
   }
 
   public string IsJsonContent() {
-    return this.deltaToken.M();
+    return this.deltaToken.GetText();
   }
 
   public void SetDeltaToken(string token) {
@@ -119,19 +119,19 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetResourceId() {
-    return this.resourceId.M();
+    return this.resourceId.GetText();
   }
 
   public string GetPercentComplete() {
-    return this.percentComplete.M();
+    return this.percentComplete.GetText();
   }
 
   public string GetCopyStatus() {
-    return this.copyStatus.M();
+    return this.copyStatus.GetText();
   }
 
   public string GetCreateLinkScope() {
-    return this.createLinkScope.M();
+    return this.createLinkScope.GetText();
   }
 
   public void SetCreateLinkScope(string value) {
@@ -141,11 +141,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     scope.Set(value);
     scope.Trim();
     if (! (scope.EqualsIgnoreCase("anonymous") || scope.EqualsIgnoreCase("organization"))) throw new ServiceException(202, "CreateLinkScope must be set to \"anonymous\" or \"organization\".");
-    this.createLinkScope.Set(scope.M());
+    this.createLinkScope.Set(scope.GetText());
   }
 
   public string ChildNodes() {
-    return this.driveId.M();
+    return this.driveId.GetText();
   }
 
   public void SetDriveId(string value) {
@@ -157,7 +157,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetItemUrl() {
-    return this.itemUrl.M();
+    return this.itemUrl.GetText();
   }
 
   public void SetItemUrl(string value) {
@@ -165,7 +165,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string ResetHeaderWriter() {
-    return this.endpoint.M();
+    return this.endpoint.GetText();
   }
 
   public void SetEndpoint(string value) {
@@ -201,7 +201,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string NodeText() {
-    return this.nextLink.M();
+    return this.nextLink.GetText();
   }
 
   public void SetNextLink(string link) {
@@ -219,7 +219,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetRange() {
-    return base.R.M();
+    return base.R.GetText();
   }
 
   public void PathExists(string range) {
@@ -227,7 +227,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetRemoteId() {
-    return this.remoteId.M();
+    return this.remoteId.GetText();
   }
 
   public void SetRemoteId(string value) {
@@ -235,7 +235,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetRemotePath() {
-    return this.remotePath.M();
+    return this.remotePath.GetText();
   }
 
   public void SetRemotePath(string value) {
@@ -259,7 +259,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetParentId() {
-    return this.parentId.M();
+    return this.parentId.GetText();
   }
 
   public void SetParentId(string value) {
@@ -271,7 +271,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetResumeUrl() {
-    return this.resumeUrl.M();
+    return this.resumeUrl.GetText();
   }
 
   public void SetResumeUrl(string value) {
@@ -279,7 +279,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetSearchLink() {
-    return this.searchLink.M();
+    return this.searchLink.GetText();
   }
 
   public void SetSearchLink(string value) {
@@ -298,16 +298,16 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   protected internal override string GetOrSetProperty(ConfigLine setting) {
 
     if (setting.l("ClientCreatedTime")) {
-      if (setting.p()) return this.clientCreatedTime.M();
+      if (setting.p()) return this.clientCreatedTime.GetText();
       this.clientCreatedTime.Set(setting.e());
     } else if (setting.l("ClientModifiedTime")) {
-      if (setting.p()) return this.clientModifiedTime.M();
+      if (setting.p()) return this.clientModifiedTime.GetText();
       this.clientModifiedTime.Set(setting.e());
     } else if (setting.l("CopyStatusUrl")) {
-      if (setting.p()) return this.copyStatusUrl.M();
+      if (setting.p()) return this.copyStatusUrl.GetText();
       this.copyStatusUrl.Set(setting.e());
     } else if (setting.l("CopyToDrive")) {
-      if (setting.p()) return this.copyToDrive.M();
+      if (setting.p()) return this.copyToDrive.GetText();
       this.copyToDrive.Set(setting.e());
     } else if (setting.l("CreateLinkScope")) {
       if (setting.p()) return GetCreateLinkScope();
@@ -316,7 +316,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       if (setting.p()) return ResetHeaderWriter();
       SetEndpoint(setting.e());
     } else if (setting.l("GroupId")) {
-      if (setting.p()) return this.groupId.M();
+      if (setting.p()) return this.groupId.GetText();
       this.groupId.Set(setting.e());
     } else if (setting.l("ListDrivesScope")) {
       if (setting.p()) return GetListDrivesScope().ToString() ?? "";
@@ -328,7 +328,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       if (setting.p()) return GetMaxResults().ToString() ?? "";
       SetMaxResults(setting.W());
     } else if (setting.l("RelativePath")) {
-      if (setting.p()) return this.relativePath.M();
+      if (setting.p()) return this.relativePath.GetText();
       this.relativePath.Set(setting.e());
     } else if (setting.l("RenameIfExists")) {
       if (setting.p()) return IsRenameIfExists() ? "True" : "False";
@@ -346,31 +346,31 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         return GetResourceAt(index).q();
       }
     } else if (setting.l("SiteId")) {
-      if (setting.p()) return this.siteId.M();
+      if (setting.p()) return this.siteId.GetText();
       this.siteId.Set(setting.e());
     } else if (setting.l("SubSites") && setting.p()) {
       {
         TextBuffer subSites = new TextBuffer();
         ListSubSites(subSites);
-        return subSites.M();
+        return subSites.GetText();
       }
     } else if (setting.l("UploadExpDate")) {
-      if (setting.p()) return this.uploadExpDate.M();
+      if (setting.p()) return this.uploadExpDate.GetText();
       this.uploadExpDate.Set(setting.e());
     } else if (setting.l("UsersGroups") && setting.p()) {
       {
         TextBuffer groups = new TextBuffer();
         ListUserGroups(groups);
-        return groups.M();
+        return groups.GetText();
       }
     } else if (setting.l("Range")) {
-      if (setting.p()) return base.R.M();
+      if (setting.p()) return base.R.GetText();
       base.R.Set(setting.H());
     } else if (setting.l("UserId")) {
-      if (setting.p()) return this.userId.M();
+      if (setting.p()) return this.userId.GetText();
       this.userId.Set(setting.H());
     } else if (setting.l("SpecialFolders")) {
-      if (setting.p()) return this.specialFolder.M();
+      if (setting.p()) return this.specialFolder.GetText();
       this.specialFolder.Set(setting.H());
     } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
       return oauth.ProcessSetting(setting);
@@ -383,11 +383,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void ResumeUpload() {
-    JB(resumeUrl.M(), "ResumeURL must be set before calling this method.");
+    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     // The resume URL is an absolute, pre-signed upload URL. It is used as given, without the
     // endpoint prefix or the bearer token, and its query string is decoded and rebuilt.
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    AL(resumeUrl.M(), 6, "", false);
+    AL(resumeUrl.GetText(), 6, "", false);
     // The session state is cleared only after AL returns, so a failed resume leaves ResumeURL set
     // and the caller can retry.
     resumeUrl.Clear();
@@ -428,13 +428,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (clientCreatedTime.Length() > 0 || clientModifiedTime.Length() > 0) {
       HeaderWriter.K("fileSystemInfo");
       HeaderWriter.jf();
-      WriteStringField("createdDateTime", clientCreatedTime.M(), 2);
-      WriteStringField("lastModifiedDateTime", clientModifiedTime.M(), 2);
+      WriteStringField("createdDateTime", clientCreatedTime.GetText(), 2);
+      WriteStringField("lastModifiedDateTime", clientModifiedTime.GetText(), 2);
       HeaderWriter.jR();
     }
     HeaderWriter.U("folder", "{}", 0);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
     SetPath("/json/id");
     return base.NodeText();
   }
@@ -446,9 +446,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     base.ResetHeaderWriter();
     HeaderWriter.jf();
     HeaderWriter.U("type", viewOnly ? "view" : "edit", 2);
-    HeaderWriter.U("scope", createLinkScope.M(), 2);
+    HeaderWriter.U("scope", createLinkScope.GetText(), 2);
     HeaderWriter.jR();
-    a(url.M(), 2, HeaderWriter.I());
+    a(url.GetText(), 2, HeaderWriter.I());
     SetPath("/json/link/webUrl");
     return base.NodeText();
   }
@@ -457,13 +457,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("", "", url);
-    a(url.M(), 6, "");
+    a(url.GetText(), 6, "");
   }
 
   public void DownloadContent() {
     EnsureResourceSelected();
     ResourceItem item = new ResourceItem();
-    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.M(), item);
+    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
     // Only files can be downloaded. pR is the folder flag set by ReadResource, where 0 means the
     // item has a "/file" facet.
     if (item.pR() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
@@ -481,7 +481,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     DriveInfo drive = new DriveInfo();
     BuildDriveUrl(url);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     this.ReadDrive("/json", drive);
     ClearDrives();
     AddDrive(drive);
@@ -491,7 +491,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   public void GetItem() {
     EnsureResourceSelected();
     ResourceItem item = new ResourceItem();
-    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.M(), item);
+    FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
     ClearResources();
     AddResource(item);
     FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
@@ -505,31 +505,31 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     if (itemUrl.Length() > 0) {
       absoluteUrl = skipQueryParams = true;
-      url.Set(itemUrl.M());
+      url.Set(itemUrl.GetText());
     } else {
       switch (listDrivesScope) {
         case 1:
         if (groupId.Length() > 0) {
           url.Set("/groups/");
-          url.AppendUrlEncoded(groupId.M());
+          url.AppendUrlEncoded(groupId.GetText());
           url.Append("/drives");
         } else url.Set("/drives");
         break;
         case 2:
         if (siteId.Length() > 0) {
           url.Set("/sites/");
-          url.AppendUrlEncoded(siteId.M());
+          url.AppendUrlEncoded(siteId.GetText());
           url.Append("/drives");
         } else url.Set("/sites/root/drives");
         break;
         default:
-        if (userId.Length() > 0) url.Format("/users/%s/drives", userId.M());
+        if (userId.Length() > 0) url.Format("/users/%s/drives", userId.GetText());
         else url.Set("/me/drives");
         break;
       }
       if (maxResults > 0) JJ("$top", maxResults);
     }
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
     if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
@@ -550,9 +550,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void CheckCopyStatus() {
-    JB(this.copyStatusUrl.M(), "CopyStatusURL must be set before calling this method.");
+    JB(this.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(this.copyStatusUrl.M(), 1, "");
+    a(this.copyStatusUrl.GetText(), 1, "");
     // The monitor response uses either key name for progress. Each value is reset on absence so
     // stale data from an earlier poll is not reported.
     if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.Set("0.0");
@@ -565,9 +565,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void QueryUploadStatus() {
-    JB(resumeUrl.M(), "ResumeURL must be set before calling this method.");
+    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(resumeUrl.M(), 1, "");
+    a(resumeUrl.GetText(), 1, "");
     ParseUploadStatus();
   }
 
@@ -591,7 +591,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     // A path that already starts with the endpoint is treated as an absolute URL, for example a
     // next link from a prior response. Any other path is made relative with a leading slash.
-    if (I(path) >= this.endpoint.Length() && U(this.endpoint.M(), path, this.endpoint.Length()) == 0) {
+    if (I(path) >= this.endpoint.Length() && U(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
       url.Set(path);
       absoluteUrl = decodeQuery = true;
     } else {
@@ -602,7 +602,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     }
 
     H(false, -1L, false);
-    AL(url.M(), Y(method, 1), body, false);
+    AL(url.GetText(), Y(method, 1), body, false);
     this.W(this.uploadBuffer, false);
     if (base.IsJsonContent()) {
       TextBuffer text = new TextBuffer();
@@ -613,13 +613,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   public void UpdateItem() {
     EnsureResourceSelected();
-    ResourceItem item = FindResource(this.remoteId.M(), this.remotePath.M());
+    ResourceItem item = FindResource(this.remoteId.GetText(), this.remotePath.GetText());
     if (item == null) {
       TextBuffer message = new TextBuffer();
       message.Set("Could not find an item in the Resource");
       message.Append("s collection property");
       message.AppendFormat(" with the specified resource %s.", this.remoteId.Length() > 0 ? "id" : "path");
-      throw new ServiceException(604, message.M());
+      throw new ServiceException(604, message.GetText());
     }
 
     UpdateResourceMetadata(item);
@@ -682,34 +682,34 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       url.Append(':');
     }
     if (url.EndsWith("/") && normalized.StartsWith("/")) {
-      normalized.C(1);
+      normalized.RemoveStart(1);
     } else if (! (url.EndsWith("/") || normalized.StartsWith("/"))) {
       url.Append('/');
     }
 
-    url.AppendUrlEncoded(normalized.M());
+    url.AppendUrlEncoded(normalized.GetText());
   }
 
   private void BuildDriveUrl(TextBuffer url) {
     if (this.driveId.Length() > 0) {
       url.Set("/drives/");
-      url.AppendUrlEncoded(this.driveId.M());
+      url.AppendUrlEncoded(this.driveId.GetText());
     } else if (this.groupId.Length() > 0) {
       url.Set("/groups/");
-      url.AppendUrlEncoded(this.groupId.M());
+      url.AppendUrlEncoded(this.groupId.GetText());
       url.Append("/drive");
     } else if (siteId.Length() > 0) {
       url.Set("/sites/");
-      url.AppendUrlEncoded(siteId.M());
+      url.AppendUrlEncoded(siteId.GetText());
       url.Append("/drive");
     } else {
-      if (this.userId.Length() > 0) url.Format("/users/%s/drive", this.userId.M());
+      if (this.userId.Length() > 0) url.Format("/users/%s/drive", this.userId.GetText());
       else url.Set("/me/drive");
     }
   }
 
   private void BuildSelectedItemUrl(string action, string childPath, TextBuffer url) {
-    BuildResourceUrl(action, GetRemoteId(), GetRemotePath(), this.relativePath.M(), childPath, url);
+    BuildResourceUrl(action, GetRemoteId(), GetRemotePath(), this.relativePath.GetText(), childPath, url);
   }
 
   private void BuildItemUrl(string action, string id, string path, TextBuffer url) {
@@ -726,7 +726,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       url.Append("/root");
       AppendRelativePath(path, url);
     } else if (this.specialFolder.Length() > 0) {
-      url.AppendFormat("/special/%s", this.specialFolder.M());
+      url.AppendFormat("/special/%s", this.specialFolder.GetText());
       AppendRelativePath(path, url);
     } else {
       url.Append("/root");
@@ -769,7 +769,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", this.conflictBehavior.M(), 2);
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", this.conflictBehavior.GetText(), 2);
     if (copy) {
       WriteStringField("name", newName, 2);
     }
@@ -780,29 +780,29 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
       if (copy && this.copyToDrive.Length() > 0) {
-        HeaderWriter.U("driveId", this.copyToDrive.M(), 2);
+        HeaderWriter.U("driveId", this.copyToDrive.GetText(), 2);
         // ResolveRootId builds its URL from driveId, so the target drive is swapped in briefly to
         // resolve "root" there. The original value is restored even if the lookup throws.
-        savedDriveId.Set(driveId.M());
-        driveId.Set(this.copyToDrive.M());
+        savedDriveId.Set(driveId.GetText());
+        driveId.Set(this.copyToDrive.GetText());
       }
 
       try {
         ResolveRootId(parentRef);
       } finally {
-        if (copy && this.copyToDrive.Length() > 0) driveId.Set(savedDriveId.M());
+        if (copy && this.copyToDrive.Length() > 0) driveId.Set(savedDriveId.GetText());
       }
 
-      HeaderWriter.U("id", parentRef.M(), 2);
+      HeaderWriter.U("id", parentRef.GetText(), 2);
       HeaderWriter.jR();
     }
 
     HeaderWriter.jR();
     try {
-      SetOtherHeaders(headers.M());
-      a(url.M(), copy ? 2 : 7, HeaderWriter.I());
+      SetOtherHeaders(headers.GetText());
+      a(url.GetText(), copy ? 2 : 7, HeaderWriter.I());
     } finally {
-      SetOtherHeaders(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.GetText());
     }
 
     if (copy) {
@@ -834,13 +834,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         headers.Append("Range: ");
         headers.Append(range.GetText());
         headers.Append("\r\n");
-        SetOtherHeaders(headers.M());
+        SetOtherHeaders(headers.GetText());
       }
 
       T(true, size);
-      AL(url.M(), 1, "", false);
+      AL(url.GetText(), 1, "", false);
     } finally {
-      SetOtherHeaders(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.GetText());
       this.mA();
     }
 
@@ -877,7 +877,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   protected internal void FetchResource(string id, string path, string relative, ResourceItem item) {
     TextBuffer url = new TextBuffer();
     BuildResourceUrl("", id, path, relative, "", url);
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     ReadResource("/json", item);
   }
 
@@ -885,10 +885,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     StringList ids = new StringList();
     url.Set("/sites");
-    if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.M());
+    if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.GetText());
     else Jm("search", "");
     Jm("$select", "id");
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
@@ -899,7 +899,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.M(), 1, "");
+        a(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -910,10 +910,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void ListUserGroups(TextBuffer result) {
     TextBuffer url = new TextBuffer();
     StringList ids = new StringList();
-    if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.M());
+    if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.GetText());
     else url.Set("/me/memberOf");
     Jm("$select", "id");
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
@@ -927,7 +927,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.M(), 1, "");
+        a(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -945,9 +945,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         this.deltaToken.Clear();
       }
       if (this.deltaToken.Length() > 0) {
-        url.Set(this.deltaToken.M());
+        url.Set(this.deltaToken.GetText());
       } else if (this.nextLink.Length() > 0) {
-        url.Set(this.nextLink.M());
+        url.Set(this.nextLink.GetText());
       } else {
         BuildItemUrl("delta", "", "", url);
         isNextLink = false;
@@ -955,7 +955,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       break;
       case 1:
       if (this.parentId.Length() > 0) {
-        url.Set(this.parentId.M());
+        url.Set(this.parentId.GetText());
       } else {
         BuildSelectedItemUrl("children", "", url);
         isNextLink = false;
@@ -963,16 +963,16 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       break;
       case 3:
       if (this.parentId.Length() > 0) {
-        url.Set(this.parentId.M());
+        url.Set(this.parentId.GetText());
       } else {
-        if (this.userId.Length() > 0) url.Format("/users/%s/drive/sharedWithMe", this.userId.M());
+        if (this.userId.Length() > 0) url.Format("/users/%s/drive/sharedWithMe", this.userId.GetText());
         else url.Set("/me/drive/sharedWithMe");
         isNextLink = false;
       }
       break;
       case 2:
       if (this.searchLink.Length() > 0) {
-        url.Set(this.searchLink.M());
+        url.Set(this.searchLink.GetText());
       } else {
         BuildSelectedItemUrl("search", "", url);
         url.Append("(q='");
@@ -985,7 +985,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
     absoluteUrl = skipQueryParams = isNextLink;
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
     // request or a mode change clears the list.
     if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
@@ -1016,7 +1016,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     for (int count = base.ChildCount(), i = 1; i <= count; i++) {
       DriveInfo drive = new DriveInfo();
       path.Format("/json/value/[%d]", i);
-      ReadDrive(path.M(), drive);
+      ReadDrive(path.GetText(), drive);
       AddDrive(drive);
       OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
     }
@@ -1044,7 +1044,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     for (int count = base.ChildCount(), i = 1; i <= count; i++) {
       ResourceItem item = new ResourceItem();
       path.Format(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
-      ReadResource(path.M(), item);
+      ReadResource(path.GetText(), item);
       AddResource(item);
       FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
     }
@@ -1075,7 +1075,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       item.lW(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
       if (parentPath.Length() > 0) {
         parentPath.Format("%s/%s", item.pa(), item.pv());
-        item.ll(parentPath.M());
+        item.ll(parentPath.GetText());
       }
     }
 
@@ -1137,14 +1137,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.jf();
     HeaderWriter.K("item");
     HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.M() : "replace", 2);
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
     if (isNew) {
       HeaderWriter.U("name", item.pv(), 2);
       if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
         HeaderWriter.K("fileSystemInfo");
         HeaderWriter.jf();
-        WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
-        WriteStringField("lastModifiedDateTime", this.clientModifiedTime.M(), 2);
+        WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
+        WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
         HeaderWriter.jR();
       }
 
@@ -1153,10 +1153,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.jR();
     HeaderWriter.jR();
     try {
-      SetOtherHeaders(headers.M());
-      a(url.M(), 2, HeaderWriter.I());
+      SetOtherHeaders(headers.GetText());
+      a(url.GetText(), 2, HeaderWriter.I());
     } finally {
-      SetOtherHeaders(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.GetText());
     }
 
     if (! TryGetValue("/json/expirationDateTime", uploadExpDate) || ! TryGetValue("/json/uploadUrl", resumeUrl)) throw new ServiceException(600, "Failed to create upload session.");
@@ -1170,7 +1170,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildDriveUrl(url);
     url.Append("/root");
     Jm("$select", "id");
-    a(url.M(), 1, "");
+    a(url.GetText(), 1, "");
     SetPath("/json/id");
     id.Set(base.NodeText());
   }
@@ -1186,9 +1186,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (item.pR() != 0 || length == 0L && ! isNew) return;
     if ((length > 0L || rcy != null) && mk()) {
       ea(tempPath);
-      AB(tempPath.M(), true, uploadBuffer, rcy);
+      AB(tempPath.GetText(), true, uploadBuffer, rcy);
       usingTempFile = true;
-      length = el(tempPath.M());
+      length = el(tempPath.GetText());
     }
 
     TextBuffer savedContentType = new TextBuffer();
@@ -1205,11 +1205,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         TextBuffer url = new TextBuffer();
         BuildSelectedItemUrl("content", item.pv(), url);
         UpdateConflictBehavior();
-        Jm("@microsoft.graph.conflictBehavior", conflictBehavior.M());
+        Jm("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
         er("application/octet-stream");
         try {
           eS(0L);
-          a(url.M(), 5, "");
+          a(url.GetText(), 5, "");
         } finally {
           mH();
         }
@@ -1220,14 +1220,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         er("application/octet-stream");
         if (rcv) {
           Qy(0);
-          q(length, uploadBuffer, tempPath.M());
-        } else UploadInSingleRequest(length, tempPath.M());
+          q(length, uploadBuffer, tempPath.GetText());
+        } else UploadInSingleRequest(length, tempPath.GetText());
       }
 
     } finally {
-      if (usingTempFile) eM(tempPath.M());
-      er(savedContentType.M());
-      SetOtherHeaders(savedHeaders.M());
+      if (usingTempFile) eM(tempPath.GetText());
+      er(savedContentType.GetText());
+      SetOtherHeaders(savedHeaders.GetText());
       Qy(savedMode);
       base.N = false;
       ResetFlags();
@@ -1257,7 +1257,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.M(), 2);
+    HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
     HeaderWriter.U("name", item.pv(), 2);
     WriteStringField("description", item.U(), 2);
     parentRef.Set(item.pc());
@@ -1265,39 +1265,39 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (parentRef.Length() > 0) {
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
-      HeaderWriter.U("id", parentRef.M(), 2);
+      HeaderWriter.U("id", parentRef.GetText(), 2);
       HeaderWriter.jR();
     } else if (I(item.pa()) > 0) {
       parentRef.Set("/drive/root:");
       parentRef.Append(item.pa());
       HeaderWriter.K("parentReference");
       HeaderWriter.jf();
-      HeaderWriter.U("path", parentRef.M(), 2);
+      HeaderWriter.U("path", parentRef.GetText(), 2);
       HeaderWriter.jR();
     }
 
     if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
       HeaderWriter.K("fileSystemInfo");
       HeaderWriter.jf();
-      WriteStringField("createdDateTime", this.clientCreatedTime.M(), 2);
-      WriteStringField("lastModifiedDateTime", this.clientModifiedTime.M(), 2);
+      WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
+      WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
       HeaderWriter.jR();
     }
 
     HeaderWriter.jR();
     try {
-      SetOtherHeaders(headers.M());
-      a(url.M(), 7, HeaderWriter.I());
+      SetOtherHeaders(headers.GetText());
+      a(url.GetText(), 7, HeaderWriter.I());
     } finally {
-      SetOtherHeaders(savedHeaders.M());
+      SetOtherHeaders(savedHeaders.GetText());
     }
 
     if (this.clientCreatedTime.Length() > 0) {
-      item.l(this.clientCreatedTime.M());
+      item.l(this.clientCreatedTime.GetText());
     }
 
     if (this.clientModifiedTime.Length() > 0) {
-      item.p(this.clientModifiedTime.M());
+      item.p(this.clientModifiedTime.GetText());
     }
   }
 
@@ -1310,8 +1310,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     try {
       eS(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
-      if (fromBuffer) SendRequestBody(resumeUrl.M(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
-      else a(resumeUrl.M(), 5, "");
+      if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
+      else a(resumeUrl.GetText(), 5, "");
     } finally {
       mH();
     }
@@ -1323,7 +1323,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // moves to the running total. A 202 response means more data is expected, so the server's
     // expected range replaces rct.
     SetContentRange(rct, this.rct + fragment.l() - 1L, total);
-    SendRequestBody(resumeUrl.M(), 5, fragment.v(), fragment.l(), true);
+    SendRequestBody(resumeUrl.GetText(), 5, fragment.v(), fragment.l(), true);
     rct = total;
     TextBuffer status = new TextBuffer();
     status.Set(iz());
@@ -1339,12 +1339,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     header.Append('/');
     header.Append(total);
     header.Append("\r\n");
-    SetOtherHeaders(header.M());
+    SetOtherHeaders(header.GetText());
   }
 
   private void BuildRequestUrl(string path, TextBuffer url) {
     if (! absoluteUrl) {
-      url.Set(this.endpoint.M());
+      url.Set(this.endpoint.GetText());
       url.Append("/v1.0");
     }
 
@@ -1383,11 +1383,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
           name.UrlDecode();
           value.UrlDecode();
           if (ByteArrayHelper.fN(value.GetText())) {
-            value.p(value.GetText());
+            value.SetUtf8FromRaw(value.GetText());
           }
         }
 
-        Jm(name.M(), value.M());
+        Jm(name.GetText(), value.GetText());
         index++;
       }
     }
@@ -1419,14 +1419,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
 
       BuildRequestUrl(path, fullUrl);
-      et(fullUrl.M());
+      et(fullUrl.GetText());
       C(body, 0, length);
       D(method, isUpload);
     } finally {
       // The token is restored only when one was saved, so a request made with omitAuthorization
       // cannot wipe the bearer token for later calls.
       if (savedToken.Length() > 0) {
-        base.SetAccessToken(savedToken.M());
+        base.SetAccessToken(savedToken.GetText());
       }
 
       if (! base.N) mR();
@@ -1447,7 +1447,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer message = new TextBuffer();
     base.ResetContentWriter();
     try {
-      base.ContentWriter.I(response.M());
+      base.ContentWriter.I(response.GetText());
       base.ContentWriter.jI();
       message.Set("Server Error");
       if (base.PathExists("/json/error/code")) {
@@ -1465,10 +1465,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // Authentication failures map to error 603, so callers can tell them apart from general server
     // errors (600).
     if (message.Contains("accessDenied") || message.Contains("unauthenticated") || message.Contains("Unauthorized")) {
-      throw new ServiceException(603, message.M());
+      throw new ServiceException(603, message.GetText());
     }
 
-    throw new ServiceException(600, message.M());
+    throw new ServiceException(600, message.GetText());
   }
 
   public void FireDriveList(string id, string name, string description, int driveType, string ownerId, string ownerName) {

@@ -118,11 +118,11 @@ namespace CloudStorage {
     }
 
     public override string GetRequestBody() {
-      return requestBody.M();
+      return requestBody.GetText();
     }
 
     public string GetListCursor() {
-      return listCursor.M();
+      return listCursor.GetText();
     }
 
     public void SetListCursor(string value) {
@@ -154,7 +154,7 @@ namespace CloudStorage {
     }
 
     public string GetRevisionId() {
-      return revisionId.M();
+      return revisionId.GetText();
     }
 
     public void HasPath(string value) {
@@ -199,7 +199,7 @@ namespace CloudStorage {
     }
 
     public string ResetHeaderWriter() {
-      return changeMarker.M();
+      return changeMarker.GetText();
     }
 
     public void SetChangeMarker(string value) {
@@ -232,7 +232,7 @@ namespace CloudStorage {
     }
 
     public string GetFolderCursor() {
-      return folderCursor.M();
+      return folderCursor.GetText();
     }
 
     public void SetFolderCursor(string value) {
@@ -244,7 +244,7 @@ namespace CloudStorage {
     }
 
     public string GetFileCategories() {
-      return fileCategories.M();
+      return fileCategories.GetText();
     }
 
     public void SetFileCategories(string value) {
@@ -252,7 +252,7 @@ namespace CloudStorage {
     }
 
     public string GetFileExtensions() {
-      return fileExtensions.M();
+      return fileExtensions.GetText();
     }
 
     public void SetFileExtensions(string value) {
@@ -269,7 +269,7 @@ namespace CloudStorage {
     }
 
     public string GetSearchCursor() {
-      return searchCursor.M();
+      return searchCursor.GetText();
     }
 
     public void SetSearchCursor(string value) {
@@ -285,7 +285,7 @@ namespace CloudStorage {
     }
 
     public string GetSharedLinksCursor() {
-      return sharedLinksCursor.M();
+      return sharedLinksCursor.GetText();
     }
 
     public void SetSharedLinksCursor(string value) {
@@ -324,7 +324,7 @@ namespace CloudStorage {
     }
 
     public string GetUploadSessionId() {
-      return uploadSessionId.M();
+      return uploadSessionId.GetText();
     }
 
     public void SetUploadSessionId(string value) {
@@ -357,19 +357,19 @@ namespace CloudStorage {
         if (setting.p()) return allowOwnershipTransfers ? "True" : "False";
         allowOwnershipTransfers = setting.g();
       } else if (setting.l("ClientModifiedTime")) {
-        if (setting.p()) return clientModifiedTime.M();
+        if (setting.p()) return clientModifiedTime.GetText();
         clientModifiedTime.Set(setting.e());
       } else if (setting.l("CreateLinkExpiration")) {
-        if (setting.p()) return createLinkExpiration.M();
+        if (setting.p()) return createLinkExpiration.GetText();
         createLinkExpiration.Set(setting.e());
       } else if (setting.l("CreateLinkPassword")) {
-        if (setting.p()) return createLinkPassword.M();
+        if (setting.p()) return createLinkPassword.GetText();
         createLinkPassword.Set(setting.e());
       } else if (setting.l("CreateLinkVisibility")) {
         if (setting.p()) return GetCreateLinkVisibility().ToString() ?? "";
         SetCreateLinkVisibility(setting.W());
       } else if (setting.l("DateFormat")) {
-        if (setting.p()) return dateFormat.M();
+        if (setting.p()) return dateFormat.GetText();
         dateFormat.Set(setting.e());
       } else if (setting.l("IfRevision")) {
         if (setting.p()) return GetRevisionId();
@@ -438,7 +438,7 @@ namespace CloudStorage {
       var toPath = new TextBuffer();
       NormalizeResourcePath("FromResource", fromResource, true, false, true, false, false, fromPath);
       NormalizeResourcePath("ToResourcePath", toResource, true, true, renameIfExists, false, false, toPath);
-      CopyOrMove(fromPath.M(), toPath.M(), true);
+      CopyOrMove(fromPath.GetText(), toPath.GetText(), true);
       SetPath("/json/metadata/id");
       return NodeText();
     }
@@ -449,7 +449,7 @@ namespace CloudStorage {
       ResolveIdPath(path);
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("path", path.M());
+      WriteRaw("path", path.GetText());
       WriteBool("autorename", renameIfExists);
       HeaderWriter.jR();
       a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.I());
@@ -467,15 +467,15 @@ namespace CloudStorage {
 
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("path", path.M());
+      WriteRaw("path", path.GetText());
       HeaderWriter.K("settings");
       HeaderWriter.jf();
 
       VisibilityToString(createLinkVisibility, path);
-      WriteRaw("requested_visibility", path.M());
-      path.Set(createLinkVisibility == 2 ? createLinkPassword.M() : "");
-      WriteStringField("link_password", path.M(), 2);
-      WriteStringField("expires", createLinkExpiration.M(), 2);
+      WriteRaw("requested_visibility", path.GetText());
+      path.Set(createLinkVisibility == 2 ? createLinkPassword.GetText() : "");
+      WriteStringField("link_password", path.GetText(), 2);
+      WriteStringField("expires", createLinkExpiration.GetText(), 2);
       HeaderWriter.jR();
       HeaderWriter.jR();
       a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.I());
@@ -488,8 +488,8 @@ namespace CloudStorage {
       NormalizeResourcePath("Resource", resource, true, true, true, false, false, path);
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("path", path.M());
-      WriteStringField("parent_rev", revisionId.M(), 2);
+      WriteRaw("path", path.GetText());
+      WriteStringField("parent_rev", revisionId.GetText(), 2);
       HeaderWriter.jR();
       a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.I());
     }
@@ -498,7 +498,7 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("Resource", resource, true, true, true, true, false, path);
       var metadata = new ResourceMetadata();
-      GetCachedMetadata(path.M(), metadata);
+      GetCachedMetadata(path.GetText(), metadata);
       // A folder is downloaded as a zip, and only when AllowFolderDownloads is set. A file with an
       // export format is fetched from the export endpoint.
       var isFolder = metadata.XX() == 1;
@@ -506,14 +506,14 @@ namespace CloudStorage {
       var isExport = (!isFolder && I(metadata.a()) > 0);
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("path", path.M());
+      WriteRaw("path", path.GetText());
       if (!isFolder && downloadType == 1) {
         ThumbnailFormatToString(thumbnailFormat, path);
-        WriteRaw("format", path.M());
+        WriteRaw("format", path.GetText());
         ThumbnailModeToString(thumbnailMode, path);
-        WriteRaw("mode", path.M());
+        WriteRaw("mode", path.GetText());
         ThumbnailSizeToString(thumbnailSize, path);
-        WriteRaw("size", path.M());
+        WriteRaw("size", path.GetText());
       }
       HeaderWriter.jR();
       Jm("arg", HeaderWriter.I());
@@ -531,7 +531,7 @@ namespace CloudStorage {
           extension.ToLower();
           localFile.Set(rcq.a());
           localFile.ToLower();
-          if (!localFile.EndsWith(extension.M())) {
+          if (!localFile.EndsWith(extension.GetText())) {
             rcq.U(".");
             rcq.U(metadata.a());
             Pu(rcq);
@@ -580,7 +580,7 @@ namespace CloudStorage {
       url.Append("/get_latest_cursor");
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("path", path.M());
+      WriteRaw("path", path.GetText());
       WriteBool("recursive", recurseSubfolders);
       WriteBool("include_deleted", includeDeleted);
       WriteBool("include_mounted_folders", includeMounted);
@@ -588,7 +588,7 @@ namespace CloudStorage {
         WriteInt("limit", maxResults);
       }
       HeaderWriter.jR();
-      a(url.M(), 2, HeaderWriter.I());
+      a(url.GetText(), 2, HeaderWriter.I());
       // Setting the marker also clears any list cursor left by an earlier paged listing.
       SetChangeMarker(PathExists("/json/cursor") ? NodeText() : "");
     }
@@ -597,7 +597,7 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("Resource", resource, true, true, true, true, false, path);
       var metadata = new ResourceMetadata();
-      GetMetadata(path.M(), metadata);
+      GetMetadata(path.GetText(), metadata);
       resources.Clear();
       resources.Add(metadata);
       FireResourceList(metadata.H(), metadata.I(), metadata.r(), metadata.XX(), metadata.Y(), metadata.Xl(), metadata.C(), metadata.n(), metadata.o(), metadata.F());
@@ -606,19 +606,19 @@ namespace CloudStorage {
     public void ListFolderPage(string folder) {
       var path = new TextBuffer();
       NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
-      ListResources(0, path.M(), "");
+      ListResources(0, path.GetText(), "");
     }
 
     public void ContinueListFolder(string folder) {
       var path = new TextBuffer();
       NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
-      ListResources(1, path.M(), "");
+      ListResources(1, path.GetText(), "");
     }
 
     public void ListRevisions(string file) {
       var path = new TextBuffer();
       NormalizeResourcePath("FileResource", file, true, true, true, false, false, path);
-      ListResources(2, path.M(), "");
+      ListResources(2, path.GetText(), "");
     }
 
     public void ListSharedLinks(string resource) {
@@ -627,12 +627,12 @@ namespace CloudStorage {
       base.ResetHeaderWriter();
       if (sharedLinksCursor.Length() > 0) {
         HeaderWriter.jf();
-        WriteRaw("cursor", sharedLinksCursor.M());
+        WriteRaw("cursor", sharedLinksCursor.GetText());
         HeaderWriter.jR();
       }
       else if (path.Length() > 0) {
         HeaderWriter.jf();
-        WriteRaw("path", path.M());
+        WriteRaw("path", path.GetText());
         HeaderWriter.jR();
       }
       else {
@@ -652,7 +652,7 @@ namespace CloudStorage {
       var toPath = new TextBuffer();
       NormalizeResourcePath("FromResource", fromResource, true, false, true, false, false, fromPath);
       NormalizeResourcePath("ToResourcePath", toResource, true, true, renameIfExists, false, false, toPath);
-      CopyOrMove(fromPath.M(), toPath.M(), false);
+      CopyOrMove(fromPath.GetText(), toPath.GetText(), false);
     }
 
     public string RestoreRevision(string revision, string toResource) {
@@ -662,11 +662,11 @@ namespace CloudStorage {
       NormalizeResourcePath("ToResourcePath", toResource, true, false, false, false, false, toPath);
       // This drops the four-character "rev:" prefix that the checks require, because the restore
       // call takes the bare revision.
-      revisionValue.C(4);
+      revisionValue.RemoveStart(4);
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("rev", revisionValue.M());
-      WriteRaw("path", toPath.M());
+      WriteRaw("rev", revisionValue.GetText());
+      WriteRaw("path", toPath.GetText());
       HeaderWriter.jR();
       a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.I());
       SetPath("/json/id");
@@ -685,7 +685,7 @@ namespace CloudStorage {
     public void SearchResources(string folder, string query) {
       var path = new TextBuffer();
       NormalizeResourcePath("FolderResource", folder, true, true, true, false, true, path);
-      ListResources(3, path.M(), query);
+      ListResources(3, path.GetText(), query);
     }
 
     public void SendRequest(string httpMethod, string requestPath, string body) {
@@ -703,7 +703,7 @@ namespace CloudStorage {
       // A request without a body omits the content type.
       if (I(body) == 0) omitContentType = true;
       H(false, -1L, false);
-      AL(url.M(), method, body, false);
+      AL(url.GetText(), method, body, false);
       W(uploadContent, false);
       if (IsJsonContent()) {
         var response = new TextBuffer();
@@ -727,7 +727,7 @@ namespace CloudStorage {
       }
       var path = new TextBuffer();
       NormalizeResourcePath("NewFileResource", resource, true, true, !mode.EqualsIgnoreCase("add"), false, false, path);
-      UploadResource(path.M(), mode.M());
+      UploadResource(path.GetText(), mode.GetText());
       SetPath("/json/id");
       return NodeText();
     }
@@ -739,7 +739,7 @@ namespace CloudStorage {
 
       base.ResetHeaderWriter();
       HeaderWriter.jf();
-      WriteRaw("cursor", changeMarker.M());
+      WriteRaw("cursor", changeMarker.GetText());
       WriteInt("timeout", timeout);
       HeaderWriter.jR();
       var changed = false;
@@ -771,7 +771,7 @@ namespace CloudStorage {
 
         HeaderWriter.K("cursor");
         HeaderWriter.jf();
-        WriteRaw("session_id", uploadSessionId.M());
+        WriteRaw("session_id", uploadSessionId.GetText());
         WriteLong("offset", length);
         HeaderWriter.jR();
         HeaderWriter.K("commit");
@@ -784,7 +784,7 @@ namespace CloudStorage {
         HeaderWriter.K("mode");
         HeaderWriter.jf();
         WriteRaw(".tag", mode);
-        WriteRaw("update", revisionId.M());
+        WriteRaw("update", revisionId.GetText());
         HeaderWriter.jR();
       }
       else {
@@ -793,7 +793,7 @@ namespace CloudStorage {
       WriteBool("autorename", renameIfExists);
       // When DateFormat is set, the client modified time is converted from it to the server's UTC
       // format. If either value is empty, the time is passed through unchanged.
-      WriteStringField("client_modified", ConvertDate(clientModifiedTime.M(), dateFormat.M(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
+      WriteStringField("client_modified", ConvertDate(clientModifiedTime.GetText(), dateFormat.GetText(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
       WriteBool("mute", muteFileUploads);
       HeaderWriter.jR();
       if (length > 0L && rcv) {
@@ -811,21 +811,21 @@ namespace CloudStorage {
       }
       // The empty value, id path, bare id and revision forms are accepted exactly as given. A
       // plain path gets a leading "/" added and must then pass IsValidPath.
-      if ((allowEmpty && text.Length() == 0) || (allowIdPath && IsIdPath(text.M())) || (allowId && IsId(text.M())) || (allowRevision && IsRevision(text.M()))) {
-        result.Set(text.M());
+      if ((allowEmpty && text.Length() == 0) || (allowIdPath && IsIdPath(text.GetText())) || (allowId && IsId(text.GetText())) || (allowRevision && IsRevision(text.GetText()))) {
+        result.Set(text.GetText());
         return;
       }
       if (allowPath && text.Length() > 0) {
         if (!(text.CharAt(0) == '/')) {
           result.Set("/");
         }
-        result.Append(text.M());
-        if (IsValidPath(result.M())) return;
+        result.Append(text.GetText());
+        if (IsValidPath(result.GetText())) return;
         result.Clear();
       }
 
       text.Format("Invalid value \"%s\" provided for the '%s' parameter.", value, parameterName);
-      throw new ServiceException(604, text.M());
+      throw new ServiceException(604, text.GetText());
     }
 
     private void CopyOrMove(string fromPath, string toPath, bool copy) {
@@ -856,14 +856,14 @@ namespace CloudStorage {
           headers.Append("Range: bytes=");
           headers.Append(rct);
           headers.Append("-\r\n");
-          SetOtherHeaders(headers.M());
+          SetOtherHeaders(headers.GetText());
         }
         omitContentType = true;
         eu(directDownload);
         AL(url, 2, "", false);
       }
       finally {
-        SetOtherHeaders(originalHeaders.M());
+        SetOtherHeaders(originalHeaders.GetText());
         mA();
       }
       W(uploadContent, directDownload);
@@ -1051,19 +1051,19 @@ namespace CloudStorage {
           var cursor = new TextBuffer();
           if (operation == 1) {
             continuing = (folderCursor.Length() > 0);
-            cursor.eG(folderCursor);
+            cursor.CopyFrom(folderCursor);
           }
           else {
             continuing = (listCursor.Length() > 0);
             // With no list cursor, the change marker is used as the cursor. A marker left by
             // ListFolder or by a finished listing therefore makes the next call return only the
             // changes since then instead of listing from the start.
-            cursor.eG(continuing == false ? changeMarker : listCursor);
+            cursor.CopyFrom(continuing == false ? changeMarker : listCursor);
           }
           url.Set("https://api.dropboxapi.com/2/files/list_folder");
           if (cursor.Length() > 0) {
             url.Append("/continue");
-            WriteRaw("cursor", cursor.M());
+            WriteRaw("cursor", cursor.GetText());
           }
           else {
             WriteRaw("path", path);
@@ -1082,7 +1082,7 @@ namespace CloudStorage {
           url.Set("https://api.dropboxapi.com/2/files/list_revisions");
           RevisionsModeToString(mode, value);
           WriteRaw("path", path);
-          WriteRaw("mode", value.M());
+          WriteRaw("mode", value.GetText());
           if (maxRevisionResults > 0) {
             WriteInt("limit", maxRevisionResults);
           }
@@ -1091,7 +1091,7 @@ namespace CloudStorage {
           if (searchCursor.Length() > 0) {
             continuing = true;
             url.Set("https://api.dropboxapi.com/2/files/search/continue_v2");
-            WriteRaw("cursor", searchCursor.M());
+            WriteRaw("cursor", searchCursor.GetText());
           }
           else {
             var items = new StringList();
@@ -1101,11 +1101,11 @@ namespace CloudStorage {
             HeaderWriter.jf();
             WriteStringField("path", path, 2);
             SearchModeToString(searchMode, value);
-            WriteRaw("file_status", value.M());
+            WriteRaw("file_status", value.GetText());
             WriteBool("filename_only", searchFilenameOnly);
-            J(fileCategories.M(), ",", items);
+            J(fileCategories.GetText(), ",", items);
             WriteArrayIfAny("file_categories", items, 2);
-            J(fileExtensions.M(), ",", items);
+            J(fileExtensions.GetText(), ",", items);
             WriteArrayIfAny("file_extensions", items, 2);
             if (maxSearchResults > 0) {
               WriteInt("max_results", maxSearchResults);
@@ -1115,7 +1115,7 @@ namespace CloudStorage {
           break;
       }
       HeaderWriter.jR();
-      a(url.M(), 2, HeaderWriter.I());
+      a(url.GetText(), 2, HeaderWriter.I());
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
@@ -1228,7 +1228,7 @@ namespace CloudStorage {
       while (!(index > count)) {
         var resource = new ResourceMetadata();
         path.Format(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
-        ParseResource(path.M(), resource);
+        ParseResource(path.GetText(), resource);
         if (deleted) {
           resource.Pw(true);
         }
@@ -1282,7 +1282,7 @@ namespace CloudStorage {
       if (!isFile) return;
 
       if (PathExistsWithSuffix(path, "/client_modified")) {
-        result.Ps(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.M()));
+        result.Ps(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/export_info/export_as")) {
         result.PN(NodeText());
@@ -1291,7 +1291,7 @@ namespace CloudStorage {
         result.PP(NodeText());
       }
       if (PathExistsWithSuffix(path, "/server_modified")) {
-        result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.M()));
+        result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/rev")) {
         text.Set("rev:");
@@ -1299,7 +1299,7 @@ namespace CloudStorage {
         // not stored.
         text.Append(NodeText());
         if (text.Length() > 4) {
-          result.PR(text.M());
+          result.PR(text.GetText());
         }
       }
       if (PathExistsWithSuffix(path, "/size")) {
@@ -1315,7 +1315,7 @@ namespace CloudStorage {
       while (!(index > count)) {
         var link = new SharedLinkInfo();
         path.Format("/json/links/[%d]", index);
-        ParseSharedLink(path.M(), link);
+        ParseSharedLink(path.GetText(), link);
         sharedLinks.Add(link);
         FireSharedLinkList(link.g(), link.I(), link.b(), link.x(), link.S(), link.e(), link.M());
         index++;
@@ -1350,16 +1350,16 @@ namespace CloudStorage {
     }
 
     private void ResolveIdPath(TextBuffer path) {
-      if (IsIdPath(path.M()) == false) return;
+      if (IsIdPath(path.GetText()) == false) return;
 
       var id = new TextBuffer();
       var metadata = new ResourceMetadata();
-      id.Set(path.M());
+      id.Set(path.GetText());
       // The id is cut at its first "/", the id's current lowercase path is looked up, and that
       // path replaces the id in the buffer.
       id.KeepRange(0, id.IndexOf('/'));
-      GetMetadata(id.M(), metadata);
-      path.Replace(id.M(), metadata.r());
+      GetMetadata(id.GetText(), metadata);
+      path.Replace(id.GetText(), metadata.r());
     }
 
     private void UploadResource(string path, string mode) {
@@ -1373,9 +1373,9 @@ namespace CloudStorage {
       var length = eI(uploadContent);
       if ((length > 0L || rcy != null) && mk()) {
         ea(tempFile);
-        AB(tempFile.M(), true, uploadContent, rcy);
+        AB(tempFile.GetText(), true, uploadContent, rcy);
         usedTempFile = true;
-        length = el(tempFile.M());
+        length = el(tempFile.GetText());
       }
       var contentType = new TextBuffer();
       var headers = new TextBuffer();
@@ -1392,25 +1392,25 @@ namespace CloudStorage {
         // session id is cleared after finishing so that the next upload starts a new session.
         if (length > 0L && rcv) {
           Qy(0);
-          q(length, uploadContent, tempFile.M());
+          q(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.M());
+          Jm("arg", args.GetText());
           a("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
           uploadSessionId.Clear();
         }
         else {
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.M());
-          UploadSimple(length, tempFile.M());
+          Jm("arg", args.GetText());
+          UploadSimple(length, tempFile.GetText());
         }
       }
       finally {
         // This restores the content type, headers and timeout that were replaced for the
         // octet-stream upload, and removes any temporary file. It runs even when the upload
         // throws.
-        if (usedTempFile) eM(tempFile.M());
-        er(contentType.M());
-        SetOtherHeaders(headers.M());
+        if (usedTempFile) eM(tempFile.GetText());
+        er(contentType.GetText());
+        SetOtherHeaders(headers.GetText());
         Qy(timeout);
         N = false;
         ResetRequestFlags();
@@ -1440,8 +1440,8 @@ namespace CloudStorage {
       var starting = (uploadSessionId.Length() == 0);
       if (!starting) {
         var args = new TextBuffer();
-        args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.M(), rct);
-        Jm("arg", args.M());
+        args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), rct);
+        Jm("arg", args.GetText());
       }
       SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
       if (starting) {
@@ -1488,7 +1488,7 @@ namespace CloudStorage {
           }
           else continue;
 
-          Jm(name.M(), value.M());
+          Jm(name.GetText(), value.GetText());
         }
       }
       for (var parameter = 0; parameter < rda.Count; parameter++) {
@@ -1525,16 +1525,16 @@ namespace CloudStorage {
           er("");
         }
         BuildUrl(url, fullUrl);
-        et(fullUrl.M());
+        et(fullUrl.GetText());
         C(content, 0, length);
         D(method, parseResponse);
       }
       finally {
         if (savedBody.Length() > 0) {
-          base.SetRequestBody(savedBody.M());
+          base.SetRequestBody(savedBody.GetText());
         }
         if (savedContentType.Length() > 0) {
-          er(savedContentType.M());
+          er(savedContentType.GetText());
         }
         // Request state is reset after each call unless N is set. LoadAccountAndSpace and
         // UploadResource set N so that their several calls share state.
@@ -1557,7 +1557,7 @@ namespace CloudStorage {
       var message = new TextBuffer();
       base.ResetContentWriter();
       try {
-        base.ContentWriter.I(response.M());
+        base.ContentWriter.I(response.GetText());
         base.ContentWriter.jI();
         base.ContentWriter.M("/json/error/.tag");
         message.Format("Server Error [%s]", NodeText());
@@ -1575,9 +1575,9 @@ namespace CloudStorage {
       // Token errors get code 603 so that callers can tell them apart from other server errors,
       // which use 600.
       if (message.Contains("invalid_access_token") || message.Contains("expired_access_token")) {
-        throw new ServiceException(603, message.M());
+        throw new ServiceException(603, message.GetText());
       }
-      throw new ServiceException(600, message.M());
+      throw new ServiceException(600, message.GetText());
     }
 
     public override void FireFragmentComplete(int fragment, int fragmentCount, bool[] interrupt) {

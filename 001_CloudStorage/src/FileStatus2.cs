@@ -50,28 +50,28 @@ namespace CloudStorage {
 		public void SetBlockSize(long value) { this.blockSize = value; }
 		public long GetChildrenNum() { return childrenNum; }
 		public void SetChildrenNum(long value) { childrenNum = value; }
-		public string GetGroup() { return group.M(); }
+		public string GetGroup() { return group.GetText(); }
 		public void SetGroup(string value) { group.Set(value); }
 		public long GetModificationTime() { return modificationTime; }
 		public void SetModificationTime(long value) { modificationTime = value; }
-		public string GetPathSuffix() { return pathSuffix.M(); }
+		public string GetPathSuffix() { return pathSuffix.GetText(); }
 		public void SetPathSuffix(string value) { pathSuffix.Set(value); }
-		public string GetOwner() { return owner.M(); }
+		public string GetOwner() { return owner.GetText(); }
 		public void SetOwner(string value) { owner.Set(value); }
-		public string GetPath() { return path.M(); }
+		public string GetPath() { return path.GetText(); }
 		public void SetPath(string value) { path.Set(value); }
 		internal void ApplyPathSuffix(string prefix) {
 			if (this.pathSuffix.Length() == 0) return;
 			path.Set(prefix);
-			path.Append(this.pathSuffix.M());
+			path.Append(this.pathSuffix.GetText());
 		}
-		public string GetPermission() { return permission.M(); }
+		public string GetPermission() { return permission.GetText(); }
 		public void SetPermission(string value) { permission.Set(value); }
 		public int GetReplication() { return replication; }
 		public void SetReplication(int value) { replication = value; }
 		public long GetLength() { return this.length; }
 		public void SetLength(long value) { this.length = value; }
-		public string GetSymlink() { return symlink.M(); }
+		public string GetSymlink() { return symlink.GetText(); }
 		public void SetSymlink(string value) { symlink.Set(value); }
 		public int GetFileType() { return fileType; }
 		public void SetFileType(int value) { fileType = value; }

@@ -14,7 +14,6 @@ namespace CloudStorage {
 		public override string ToString() { return sb.ToString(); }
 
 		// ---- read ----
-		public string M() { return sb.ToString(); }
 		public string GetText() { return sb.ToString(); }
 		public string getValue() { return sb.ToString(); }
 		public string ToText() { return sb.ToString(); }
@@ -38,10 +37,9 @@ namespace CloudStorage {
 		// ---- set ----
 		public void Set(string text) { sb.Clear(); sb.Append(text); }
 		public void SetText(string text) { Set(text); }
-		public void Set(string text, int count) { jI(text, count); }
 		public void setValue(string text) { Set(text); }
 		public void SetCString(string text) { Set(text == null ? "" : text.Split('\0')[0]); }
-		public void eG(TextBuffer other) { Set(other == null ? "" : other.M()); }
+		public void CopyFrom(TextBuffer other) { Set(other == null ? "" : other.GetText()); }
 		/// <summary>Sets the text to UTF-8 bytes decoded, or, when they are not UTF-8 (a binary key), one char a byte.</summary>
 		public void SetBytes(byte[] data) {
 			if (data == null) { Set(""); return; }
@@ -49,18 +47,17 @@ namespace CloudStorage {
 		}
 		public void Assign(byte[] data, int count) { Set(data == null ? "" : Encoding.UTF8.GetString(data, 0, count)); }
 		/// <summary>Sets the text to the first count chars of text.</summary>
-		public void Assign(string text, int count) { jI(text, count); }
-		public void jI(string text, int count) { Set(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
+		public void Assign(string text, int count) { Set(text, count); }
+		public void Set(string text, int count) { Set(text == null ? "" : text.Substring(0, Math.Max(0, Math.Min(count, text.Length)))); }
 		/// <summary>Ends the text at its first NUL char (as a C string would).</summary>
 		public void MakeString() { int nul = sb.ToString().IndexOf('\0'); if (nul >= 0) sb.Length = nul; }
 		/// <summary>Sets the text to raw chars (bytes) read as UTF-8.</summary>
-		public void p(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
+		public void SetUtf8FromRaw(string raw) { Set(StringUtil2.Utf8FromRaw(raw)); }
 		/// <summary>Sets the text to the formatted string (callers build each path afresh with it).</summary>
 		public void Format(string format, params object[] args) { Set(TextFormat.Printf(format, args)); }
 		public void Clear() { sb.Clear(); }
 		public void clear() { sb.Clear(); }
 		/// <summary>Base64-decodes the text in place, one char a byte (a key stays binary).</summary>
-		public void a() { Base64Decode(); }
 		public void Base64Decode() { byte[] d = Convert.FromBase64String(sb.ToString().Trim()); Set(TextFormat.Raw(d, 0, d.Length)); }
 
 		// ---- append ----
@@ -110,10 +107,9 @@ namespace CloudStorage {
 		public bool Is(string text) { return EqualsIgnoreCase(text); }
 
 		// ---- change in place ----
-		public void C(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
-		public void RemoveStart(int count) { C(count); }
-		public void Skip(int count) { C(count); }
-		public void KeepFrom(int start) { C(start); }
+		public void RemoveStart(int count) { sb.Remove(0, Math.Min(Math.Max(0, count), sb.Length)); }
+		public void Skip(int count) { RemoveStart(count); }
+		public void KeepFrom(int start) { RemoveStart(start); }
 		/// <summary>Keeps the chars from start up to (not including) end.</summary>
 		public void KeepRange(int start, int end) {
 			string s = sb.ToString();
@@ -124,7 +120,7 @@ namespace CloudStorage {
 		public void Keep(int start, int end) { KeepRange(start, end); }
 		public void SetRange(int start, int end) { KeepRange(start, end); }
 		/// <summary>Moves the start to position start: the chars before it are dropped (AuthSigner strips scheme and host so).</summary>
-		public void SetPos(int start) { if (start > 0) C(start); }
+		public void SetPos(int start) { if (start > 0) RemoveStart(start); }
 		public void Trim() { Set(sb.ToString().Trim()); }
 		public void TrimSpaces() { Set(sb.ToString().Trim(' ')); }
 		public void TrimChar(char c) { Set(sb.ToString().Trim(c)); }

@@ -2566,7 +2566,7 @@ namespace CloudStorage
                 delta++;
                 n++;
             }
-            return result.M();
+            return result.GetText();
         }
 
         public static string DecodePunycode(string text)

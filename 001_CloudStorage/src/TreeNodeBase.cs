@@ -103,7 +103,7 @@ namespace CloudStorage {
 		{
 			this.ResetContentWriter();
 			if (content.Length() == 0) return;
-			ContentWriter.I(content.M());
+			ContentWriter.I(content.GetText());
 			ContentWriter.jI();
 			ContentWriter.M("/json");
 		}

@@ -42,7 +42,7 @@ namespace CloudStorage {
 		}
 		#endregion
 		#region Properties
-		public string ChildNodes() { return delegationToken.M(); }
+		public string ChildNodes() { return delegationToken.GetText(); }
 		public void SetDelegationToken(string value) {
 			if (!delegationToken.EqualsIgnoreCase(value)) {
 				delegationToken.Set(value);
@@ -58,7 +58,7 @@ namespace CloudStorage {
 			}
 		}
 		public ContentSummary2 NodePath() { return contentSummary; }
-		public string ChildCount() { return password.M(); }
+		public string ChildCount() { return password.GetText(); }
 		public void SetPassword(string value) {
 			if (!password.EqualsIgnoreCase(value)) {
 				password.Set(value);
@@ -73,7 +73,7 @@ namespace CloudStorage {
 			fileData.C(value);
 		}
 		public ObjectList GetFileStatuses() { return fileStatuses; }
-		public string SubTree() { return baseUrl.M(); }
+		public string SubTree() { return baseUrl.GetText(); }
 		public void SetBasePath(string value) {
 			baseUrl.Set(value);
 			if (baseUrl.Length() > 0) {
@@ -83,7 +83,7 @@ namespace CloudStorage {
 				if (!baseUrl.Contains("")) baseUrl.Append(""); // Remove any query-string.
 			}
 		}
-		public string GetUserName() { return this.userName.M(); }
+		public string GetUserName() { return this.userName.GetText(); }
 
 		public void SetUserName(string value) {
 			if (!this.userName.EqualsIgnoreCase(value)) {
@@ -99,12 +99,12 @@ namespace CloudStorage {
 		}
 		protected override internal string GetOrSetProperty(ConfigLine line) {
 			if (line.l("CreatePermission")) {
-				if (line.p()) return this.createPermission.M();
+				if (line.p()) return this.createPermission.GetText();
 				this.createPermission.Set(line.e());
 			}
 			else if (line.l("HomeDir") && line.p()) {
 				this.GetHomeDirectory(rdf);
-				return rdf.M();
+				return rdf.GetText();
 			}
 			else if (line.l("RecursiveDelete")) {
 				if (line.p()) return recursiveDelete ? "True" : "False";
@@ -127,7 +127,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("DELETE", path, url);
 			Jm("recursive", recursiveDelete ? "true" : "false");
-			a(url.M(), 6, ""); // DELETE
+			a(url.GetText(), 6, ""); // DELETE
 		}
 		public void OpenFile(string filePath) {
 			this.Z(filePath, "FilePath must be specified when calling this method.", true);
@@ -145,7 +145,7 @@ namespace CloudStorage {
 			if (method != 1 && method != 2 && method != 5 && method != 6) throw new ServiceException(202, "HttpMethod must be GET, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl(op, path, url);
-			a(url.M(), method, "");
+			a(url.GetText(), method, "");
 			if (base.IsJsonContent()) {
 				TextBuffer response = new TextBuffer();
 				eb(response);
@@ -155,7 +155,7 @@ namespace CloudStorage {
 		public void PathExists(string path) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("GETCONTENTSUMMARY", path, url);
-			a(url.M(), 1, ""); // GET
+			a(url.GetText(), 1, ""); // GET
 			contentSummary.Reset(); // Reset ContentSummary results.
 			ParseContentSummary(contentSummary);
 		}
@@ -181,20 +181,20 @@ namespace CloudStorage {
 				if (Y("/", sources.H(i), 1) != 0) {
 					rdf.Set("/");
 					rdf.Append(sources.H(i));
-					sources.q(i, rdf.M());
+					sources.q(i, rdf.GetText());
 				}
 			}
 			T(sources, ",", rdf);
 			TextBuffer url;
 			url = new TextBuffer();
-			BuildUrl("CONCAT", target.M(), url);
-			Jm("sources", rdf.M());
-			a(url.M(), 2, ""); // POST
+			BuildUrl("CONCAT", target.GetText(), url);
+			Jm("sources", rdf.GetText());
+			a(url.GetText(), 2, ""); // POST
 		}
 		public void ListStatus(string path) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("LISTSTATUS", path, url);
-			a(url.M(), 1, ""); // GET
+			a(url.GetText(), 1, ""); // GET
 			fileStatuses.Clear();
 			ParseFileStatuses(path);
 		}
@@ -202,11 +202,11 @@ namespace CloudStorage {
 			this.Z(dirPath, "NewDirPath must be specified when calling this method.", true);
 			NormalizePath(dirPath, rdf);
 			TextBuffer url = new TextBuffer();
-			BuildUrl("MKDIRS", rdf.M(), url);
-			JV("permission", this.createPermission.M());
-			a(url.M(), 5, ""); // PUT
+			BuildUrl("MKDIRS", rdf.GetText(), url);
+			JV("permission", this.createPermission.GetText());
+			a(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
-			return rdf.M();
+			return rdf.GetText();
 		}
 		public void Rename(string fromPath, string toPath) {
 			this.Z(fromPath, "FromPath must be specified when calling this method.", true);
@@ -214,7 +214,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("RENAME", fromPath, url);
 			Jm("destination", toPath);
-			a(url.M(), 5, ""); // PUT
+			a(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
 		public void SetReplication(string filePath, int replication) {
@@ -225,7 +225,7 @@ namespace CloudStorage {
 			if (replication > 0) {
 				JJ("replication", replication);
 			}
-			a(url.M(), 5, ""); // PUT
+			a(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
 		public void SetOwner(string path, string owner, string group) {
@@ -235,14 +235,14 @@ namespace CloudStorage {
 			BuildUrl("SETOWNER", path, url);
 			JV("owner", owner);
 			JV("group", group);
-			a(url.M(), 5, ""); // PUT
+			a(url.GetText(), 5, ""); // PUT
 		}
 		public void SetPermission(string path, string permission) {
 			this.Z(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETPERMISSION", path, url);
 			JV("permission", permission);
-			a(url.M(), 5, ""); // PUT
+			a(url.GetText(), 5, ""); // PUT
 		}
 		public void SetTimes(string path, long modificationTime, long accessTime) {
 			this.Z(path, "Path must be specified when calling this method.", true);
@@ -255,7 +255,7 @@ namespace CloudStorage {
 			if (accessTime >= 0L) {
 				Jo("accesstime", accessTime);
 			}
-			a(url.M(), 5, ""); // PUT
+			a(url.GetText(), 5, ""); // PUT
 		}
 		public bool Truncate(string filePath, long newSize) {
 			this.Z(filePath, "FilePath must be specified when calling this method.", true);
@@ -263,22 +263,22 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("TRUNCATE", filePath, url);
 			Jo("newlength", newSize);
-			a(url.M(), 2, ""); // POST
+			a(url.GetText(), 2, ""); // POST
 			this.SetPath("/json/boolean");
 			return IsTrue();
 		}
 		public string CreateFile(string filePath) {
 			this.Z(filePath, "NewFilePath must be specified when calling this method.", true);
 			NormalizePath(filePath, rdf);
-			UploadFile(rdf.M(), false, true);
-			return rdf.M();
+			UploadFile(rdf.GetText(), false, true);
+			return rdf.GetText();
 		}
 		private void BuildUrl(string op, string path, TextBuffer url) {
 			TextBuffer encodedPath = new TextBuffer();
 			encodedPath.Set(path);
-			url.Set(baseUrl.M());
+			url.Set(baseUrl.GetText());
 			if (Y("/", path, 1) != 0) url.Append('/');
-			url.AppendUrlEncoded(encodedPath.M());
+			url.AppendUrlEncoded(encodedPath.GetText());
 			url.Replace("%2F", "/");
 			Jm("op", op);
 		}
@@ -301,7 +301,7 @@ namespace CloudStorage {
 				if (readLength > -1L) Jo("length", readLength);
 				eu(true);
 				Qy(1);
-				this.AL(url.M(), 1, "", false); // GET
+				this.AL(url.GetText(), 1, "", false); // GET
 			}
 			finally {
 				this.mA();
@@ -327,7 +327,7 @@ namespace CloudStorage {
 		private void GetHomeDirectory(TextBuffer result) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("GETHOMEDIRECTORY", "", url);
-			a(url.M(), 1, ""); // GET
+			a(url.GetText(), 1, ""); // GET
 			this.SetPath("/json/Path");
 			result.Set(NodeText());
 		}
@@ -335,14 +335,14 @@ namespace CloudStorage {
 			TextBuffer normalized = new TextBuffer();
 			TextBuffer url = new TextBuffer();
 			NormalizePath(path, normalized);
-			BuildUrl("GETFILESTATUS", normalized.M(), url);
-			a(url.M(), 1, ""); // GET
+			BuildUrl("GETFILESTATUS", normalized.GetText(), url);
+			a(url.GetText(), 1, ""); // GET
 			this.ParseFileStatus("/json/FileStatus", status);
-			status.SetPath(normalized.M());
+			status.SetPath(normalized.GetText());
 			int slash;
 			if (normalized.Length() > 1 && (slash = normalized.LastIndexOf('/')) > -1) {
-				normalized.C(slash + 1);
-				status.SetPathSuffix(normalized.M());
+				normalized.RemoveStart(slash + 1);
+				status.SetPathSuffix(normalized.GetText());
 			}
 		}
 		private void ParseContentSummary(ContentSummary2 summary) {
@@ -374,7 +374,7 @@ namespace CloudStorage {
 					long quota = ReadLong();
 					AppendIndexed("/json/ContentSummary/typeQuota", i, "/consumed");
 					long consumed = ReadLong();
-					summary.AddTypeQuota(quota, typeName.M(), consumed);
+					summary.AddTypeQuota(quota, typeName.GetText(), consumed);
 				}
 			}
 		}
@@ -395,8 +395,8 @@ namespace CloudStorage {
 				node.Format("/json/FileStatuses/FileStatus/[%d]", new object[] {
 					i
 				});
-				this.ParseFileStatus(node.M(), status);
-				status.ApplyPathSuffix(prefix.M());
+				this.ParseFileStatus(node.GetText(), status);
+				status.ApplyPathSuffix(prefix.GetText());
 				fileStatuses.Add(status);
 				FireResourceList(status.GetPathSuffix(), status.GetPath(), status.GetFileType(), status.GetModificationTime(), status.GetAccessTime(), status.GetLength(), status.GetPermission(), status.GetOwner(), status.GetGroup(), status.GetReplication());
 			}
@@ -420,7 +420,7 @@ namespace CloudStorage {
 			if (this.PathExistsWithSuffix(node, "/pathSuffix")) {
 				TextBuffer suffix = new TextBuffer();
 				suffix.Set(NodeText());
-				status.SetPathSuffix(suffix.M());
+				status.SetPathSuffix(suffix.GetText());
 			}
 			if (this.PathExistsWithSuffix(node, "/owner")) {
 				status.SetOwner(NodeText());
@@ -455,10 +455,10 @@ namespace CloudStorage {
 			BuildUrl(op, path, location);
 			if (((StringUtil) this).v(op, "CREATE") == 0) {
 				Jm("overwrite", this.rcr ? "true" : "false");
-				JV("permission", this.createPermission.M());
+				JV("permission", this.createPermission.GetText());
 			}
 			Jm("noredirect", "true");
-			a(location.M(), method, "");
+			a(location.GetText(), method, "");
 			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
 		private void UploadFile(string path, bool append, bool allowTempFile) {
@@ -468,30 +468,30 @@ namespace CloudStorage {
 			long contentLength = eI(fileData);
 			if (allowTempFile && (contentLength > 0L || this.rcy != null) && this.mk()) {
 				ea(tempPath);
-				AB(tempPath.M(), true, fileData, this.rcy);
+				AB(tempPath.GetText(), true, fileData, this.rcy);
 				tempCreated = true;
-				contentLength = el(tempPath.M());
+				contentLength = el(tempPath.GetText());
 			}
 			try {
 				this.N = true;
 				TextBuffer location = new TextBuffer();
 				this.mR();
 				GetWriteLocation(path, append ? "APPEND" : "CREATE", location);
-				bool useFile = eh(tempPath.M());
+				bool useFile = eh(tempPath.GetText());
 				int method = (append ? 2 : 5);
 				this.redirected = true;
 				eS(contentLength);
 				if (useFile) {
-					WriteBody(location.M(), method, fileData.v(), fileData.l(), true);
+					WriteBody(location.GetText(), method, fileData.v(), fileData.l(), true);
 				}
 				else {
-					a(location.M(), method, "");
+					a(location.GetText(), method, "");
 				}
 			}
 			finally {
 				this.N = false;
 				this.mH();
-				if (tempCreated) this.eM(tempPath.M());
+				if (tempCreated) this.eM(tempPath.GetText());
 				EndWrite();
 			}
 		}
@@ -505,7 +505,7 @@ namespace CloudStorage {
 			}
 			else if (authMechanism == 5) {
 				QM(6);
-				base.Nj(delegationToken.M());
+				base.Nj(delegationToken.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
@@ -520,8 +520,8 @@ namespace CloudStorage {
 				else {
 					throw new ServiceException(202, "Unknown AuthMechanism.");
 				}
-				base.QQ(this.userName.M());
-				base.Qd(password.M());
+				base.QQ(this.userName.GetText());
+				base.Qd(password.GetText());
 			}
 		}
 		private void AddCustomParams(bool skipExisting) {
@@ -537,7 +537,7 @@ namespace CloudStorage {
 			result.Trim();
 			if (this.redirected) return; // Redirected to DataNode URL, rather than NameNode.
 			if (authMechanism == 1 && this.userName.Length() > 0) {
-				this.Jm("user.name", this.userName.M());
+				this.Jm("user.name", this.userName.GetText());
 			}
 			this.AddCustomParams(false);
 			int queryStart = result.IndexOf('?');
@@ -560,7 +560,7 @@ namespace CloudStorage {
 						value.Set(name.SubstringFrom(separator + 1));
 						name.KeepRange(0, separator);
 					} else value.Clear();
-					Jm(name.M(), value.M());
+					Jm(name.GetText(), value.GetText());
 					i++;
 				}
 			}
@@ -577,8 +577,8 @@ namespace CloudStorage {
 			TextBuffer requestUrl = new TextBuffer();
 			try {
 				BuildRequestUrl(url, requestUrl);
-				((StringUtil) this).C(ByteArrayHelper.fC(requestUrl.M()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
-				et(requestUrl.M());
+				((StringUtil) this).C(ByteArrayHelper.fC(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				et(requestUrl.GetText());
 				C(data, 0, length);
 				D(method, finish);
 			}
@@ -597,7 +597,7 @@ namespace CloudStorage {
 			TextBuffer message = new TextBuffer();
 			ResetContentWriter();
 			try {
-				ContentWriter.I(response.M());
+				ContentWriter.I(response.GetText());
 				ContentWriter.jI();
 				ContentWriter.M("/json/RemoteException/exception");
 				message.Format("Server Error [%s]", new Object[] {
@@ -612,9 +612,9 @@ namespace CloudStorage {
 				message.Append(response.GetText());
 			}
 			if (message.Contains("SecurityException") || message.Contains("AccessControlException")) {
-				throw new ServiceException(603, message.M());
+				throw new ServiceException(603, message.GetText());
 			}
-			throw new ServiceException(600, message.M());
+			throw new ServiceException(600, message.GetText());
 		}
 		#region Public Methods for Async Calls
 		public void FireResourceList(string pathSuffix, string path, int fileType, long modificationTime, long accessTime, long length, string permission, string owner, string group, int replication) {
