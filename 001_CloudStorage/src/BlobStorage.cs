@@ -625,7 +625,7 @@ namespace CloudStorage {
 
 				// If bytes were already sent in blocks by an earlier attempt, that upload resumes
 				// rather than restarting.
-				if (rct > 0) {
+				if (transferOffset > 0) {
 					UploadInBlocks (blob, dataSize);
 					return;
 				}
@@ -739,14 +739,14 @@ namespace CloudStorage {
 			JY ("x-ms-range", range.GetText ());
 
 			try {
-				eJ (true);
-				eu (true);
-				this.AL (url.GetText (), 1, "", false);
+				SetDownloadMode (true);
+				SetFollowRedirects (true);
+				this.SendTextRequest (url.GetText (), 1, "", false);
 			} finally {
-				this.mA ();
+				this.EndDownload ();
 			}
 
-			this.W (blobData, true);
+			this.StoreResponseBody (blobData, true);
 		}
 
 		/// <summary>
@@ -1175,8 +1175,8 @@ namespace CloudStorage {
 			JY ("If-Match", ifMatch.GetText ());
 			H (false, - 1L, false);
 
-			this.AL (url.GetText (), method, body, false);
-			this.W (blobData, false);
+			this.SendTextRequest (url.GetText (), method, body, false);
+			this.StoreResponseBody (blobData, false);
 			if (base.n ()) {
 				TextBuffer response = new TextBuffer ();
 				eb (response);
@@ -1928,8 +1928,8 @@ namespace CloudStorage {
 				// and keeps shared state between the block requests.
 				base.N = true;
 				this.mR ();
-				if (rct < dataSize) {
-					if (rct == 0) {
+				if (transferOffset < dataSize) {
+					if (transferOffset == 0) {
 						blocks.Clear ();
 					}
 
@@ -1951,7 +1951,7 @@ namespace CloudStorage {
 				CommitBlockList (blob, "");
 				// Cleared only after a successful commit. If any step throws, rct keeps the bytes
 				// already sent, so a later CreateBlob call resumes instead of starting over.
-				rct = 0;
+				transferOffset = 0;
 			} finally {
 				// Every temporary change is undone here even on failure: the metadata flag, the N
 				// flag, the upload name and the temp file. The request state is reset too.
@@ -1982,7 +1982,7 @@ namespace CloudStorage {
 				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
-				rct += buffer.l ();
+				transferOffset += buffer.l ();
 			} finally {
 				// Restored in finally, so a failed PutBlock does not leave the caller's
 				// AutoAddBlocks or EncodeBlockIds settings changed.

@@ -981,8 +981,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
     H(false, -1L, false);
-    this.AL(url.GetText(), method, body, false);
-    this.W(requestBody, false);
+    this.SendTextRequest(url.GetText(), method, body, false);
+    this.StoreResponseBody(requestBody, false);
 
     if (base.IsJsonContent())
     {
@@ -1188,16 +1188,16 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     JY("Range", rdf.GetText());
     try
     {
-      eJ(true);
-      eu(true);
+      SetDownloadMode(true);
+      SetFollowRedirects(true);
       base.Nj(token);
-      this.AL(url, 1, "", false);
+      this.SendTextRequest(url, 1, "", false);
     }
     finally
     { 
-      this.mA();
+      this.EndDownload();
     }
-    this.W(requestBody, true);
+    this.StoreResponseBody(requestBody, true);
   }
 
 
@@ -1737,7 +1737,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         this.largeFileId.Set(AppendPath(bucketId, fileName));
         nextPartNumber = 1;
       }
-      if (rct < size)
+      if (transferOffset < size)
       {
         // The source may be staged to a temporary file. Its path is recorded so the finally block
         // deletes it even when the upload throws.
@@ -1762,7 +1762,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       rdf.Set(this.largeFileId.GetText());
       // After finishing, the resume state is cleared so the next large upload starts a new file,
       // and GetResumableUploadState returns "".
-      rct = 0L;
+      transferOffset = 0L;
       nextPartNumber = 0;
       partUploadUrl.Clear();
       this.partUploadAuthToken.Clear();
@@ -1869,7 +1869,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
     // finishing.
-    rct += part.l();
+    transferOffset += part.l();
     // The part number advances only after a send that did not throw, so a failed part is resent
     // under the same number.
     nextPartNumber++;

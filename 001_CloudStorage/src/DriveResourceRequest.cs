@@ -387,12 +387,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // The resume URL is an absolute, pre-signed upload URL. It is used as given, without the
     // endpoint prefix or the bearer token, and its query string is decoded and rebuilt.
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    AL(resumeUrl.GetText(), 6, "", false);
+    SendTextRequest(resumeUrl.GetText(), 6, "", false);
     // The session state is cleared only after AL returns, so a failed resume leaves ResumeURL set
     // and the caller can retry.
     resumeUrl.Clear();
     uploadExpDate.Clear();
-    rct = 0L;
+    transferOffset = 0L;
   }
 
   public void Authorize(string name, string value) {
@@ -602,8 +602,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     }
 
     H(false, -1L, false);
-    AL(url.GetText(), Y(method, 1), body, false);
-    this.W(this.uploadBuffer, false);
+    SendTextRequest(url.GetText(), Y(method, 1), body, false);
+    this.StoreResponseBody(this.uploadBuffer, false);
     if (base.IsJsonContent()) {
       TextBuffer text = new TextBuffer();
       eb(text);
@@ -820,10 +820,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer range = new TextBuffer();
     try {
       BuildSelectedItemUrl("content", "", url);
-      eJ(true);
+      SetDownloadMode(true);
       // A Range header is sent when resuming a partial download (rct greater than 0) or when an
       // explicit range is set.
-      if (rct > 0L || base.R.Length() > 0) {
+      if (transferOffset > 0L || base.R.Length() > 0) {
         headers.Set(GetOtherHeaders());
         savedHeaders.Set(GetOtherHeaders());
         if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
@@ -838,13 +838,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
 
       T(true, size);
-      AL(url.GetText(), 1, "", false);
+      SendTextRequest(url.GetText(), 1, "", false);
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
-      this.mA();
+      this.EndDownload();
     }
 
-    W(this.uploadBuffer, true);
+    StoreResponseBody(this.uploadBuffer, true);
   }
 
   private int ParseQuotaState(string state) {
@@ -1103,7 +1103,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // position, e.g. "327680-" gives 327680. A leading dash or no dash at all is rejected.
     if (dash > 0) {
       range.KeepRange(0, dash);
-      rct = range.ToLong();
+      transferOffset = range.ToLong();
     } else throw new ServiceException(600, "Could not parse upload response.");
   }
 
@@ -1176,7 +1176,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   private void UploadResource(ResourceItem item, bool isNew) {
-    if (rcv && rct > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
+    if (rcv && transferOffset > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
     my();
     TextBuffer tempPath = new TextBuffer();
     bool usingTempFile = false;
@@ -1216,7 +1216,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       } else {
         // A session is created unless a resumable upload is continuing from a known offset, in
         // which case the stored ResumeURL is reused.
-        if (! (rcv && rct > 0L)) CreateUploadSession(item, isNew);
+        if (! (rcv && transferOffset > 0L)) CreateUploadSession(item, isNew);
         er("application/octet-stream");
         if (rcv) {
           Qy(0);
@@ -1322,9 +1322,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // Each fragment covers bytes from rct to rct plus its length minus one. After sending, rct
     // moves to the running total. A 202 response means more data is expected, so the server's
     // expected range replaces rct.
-    SetContentRange(rct, this.rct + fragment.l() - 1L, total);
+    SetContentRange(transferOffset, this.transferOffset + fragment.l() - 1L, total);
     SendRequestBody(resumeUrl.GetText(), 5, fragment.v(), fragment.l(), true);
-    rct = total;
+    transferOffset = total;
     TextBuffer status = new TextBuffer();
     status.Set(iz());
     if (status.Contains("202")) ParseUploadStatus();

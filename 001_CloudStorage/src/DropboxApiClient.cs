@@ -679,7 +679,7 @@ namespace CloudStorage {
       HeaderWriter.jf();
       WriteRaw("url", sharedLink);
       HeaderWriter.jR();
-      AL("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.I(), false);
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.I(), false);
     }
 
     public void SearchResources(string folder, string query) {
@@ -703,8 +703,8 @@ namespace CloudStorage {
       // A request without a body omits the content type.
       if (I(body) == 0) omitContentType = true;
       H(false, -1L, false);
-      AL(url.GetText(), method, body, false);
-      W(uploadContent, false);
+      SendTextRequest(url.GetText(), method, body, false);
+      StoreResponseBody(uploadContent, false);
       if (IsJsonContent()) {
         var response = new TextBuffer();
         eb(response);
@@ -845,28 +845,28 @@ namespace CloudStorage {
       var originalHeaders = new TextBuffer();
       originalHeaders.Set(GetOtherHeaders());
       try {
-        eJ(directDownload);
+        SetDownloadMode(directDownload);
         // When resuming from a non-zero offset, an open-ended Range header is added. For example,
         // offset 1000 sends "Range: bytes=1000-". The original headers are restored afterwards.
-        if (rct > 0L) {
+        if (transferOffset > 0L) {
           headers.Set(GetOtherHeaders());
           if (headers.Length() > 0 && !headers.EndsWith("\r\n")) {
             headers.Append("\r\n");
           }
           headers.Append("Range: bytes=");
-          headers.Append(rct);
+          headers.Append(transferOffset);
           headers.Append("-\r\n");
           SetOtherHeaders(headers.GetText());
         }
         omitContentType = true;
-        eu(directDownload);
-        AL(url, 2, "", false);
+        SetFollowRedirects(directDownload);
+        SendTextRequest(url, 2, "", false);
       }
       finally {
         SetOtherHeaders(originalHeaders.GetText());
-        mA();
+        EndDownload();
       }
-      W(uploadContent, directDownload);
+      StoreResponseBody(uploadContent, directDownload);
     }
 
     private ResourceMetadata FindCachedResource(string path) {
@@ -1365,7 +1365,7 @@ namespace CloudStorage {
     private void UploadResource(string path, string mode) {
       // Resuming from a non-zero offset needs the session that was already started. Without it the
       // finish call would have no cursor to commit to.
-      if (rcv && rct > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
+      if (rcv && transferOffset > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
       my();
       var tempFile = new TextBuffer();
@@ -1440,7 +1440,7 @@ namespace CloudStorage {
       var starting = (uploadSessionId.Length() == 0);
       if (!starting) {
         var args = new TextBuffer();
-        args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), rct);
+        args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), transferOffset);
         Jm("arg", args.GetText());
       }
       SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
@@ -1451,7 +1451,7 @@ namespace CloudStorage {
       }
       // The offset advances by the chunk length. For example, after chunks of 4096 and 4096 bytes
       // starting at 0, the next append is sent at offset 8192.
-      rct += chunk.l();
+      transferOffset += chunk.l();
     }
 
     private void BuildUrl(string url, TextBuffer result) {

@@ -13,7 +13,7 @@ namespace CloudStorage {
 		private static readonly string[] Methods = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" };
 		protected internal ObjectList rda = new ObjectList();
 		protected internal TextBuffer rdf = new TextBuffer();
-		protected internal long rct;
+		protected internal long transferOffset;
 		protected internal bool rcr;
 		/// <summary>An upload is running (the next request keeps its parameters).</summary>
 		protected internal new bool N;
@@ -68,7 +68,7 @@ namespace CloudStorage {
 		public string eO(string header) { return GetResponseHeader(header); }
 		public int U(string a, string b, int count) { return Y(a, b, count); }
 		/// <summary>The Range value of a download: the client's range, else from StartByte on.</summary>
-		public void eG(TextBuffer range) { range.SetText("bytes=" + (R.GetLength() > 0 ? R.GetText() : rct + "-")); }
+		public void eG(TextBuffer range) { range.SetText("bytes=" + (R.GetLength() > 0 ? R.GetText() : transferOffset + "-")); }
 		/// <summary>Before a plain request: no download, no expected length, no fragments.</summary>
 		public void H(bool download, long length, bool fragments) { SetDownloadMode(download); SetContentLength(length); }
 		/// <summary>Before a download of a known size.</summary>
@@ -93,16 +93,16 @@ namespace CloudStorage {
 				int chunk = GetFragmentSize() > 0 ? GetFragmentSize() : ChunkSize;
 				int count = (int)((length + chunk - 1) / chunk);
 				byte[] buffer = new byte[chunk];
-				for (int index = 1; rct < length; index++) {
-					if (source.CanSeek) source.Seek(rct, SeekOrigin.Begin);
+				for (int index = 1; transferOffset < length; index++) {
+					if (source.CanSeek) source.Seek(transferOffset, SeekOrigin.Begin);
 					int n = 0, r;
-					while (n < buffer.Length && (r = source.Read(buffer, n, (int)Math.Min(buffer.Length - n, length - rct - n))) > 0) n += r;
+					while (n < buffer.Length && (r = source.Read(buffer, n, (int)Math.Min(buffer.Length - n, length - transferOffset - n))) > 0) n += r;
 					if (n == 0) break;
 					ByteBuffer fragment = new ByteBuffer();
 					fragment.SetBytes(buffer, n);
-					long before = rct;
+					long before = transferOffset;
 					OnFragmentSent(fragment, length);
-					if (rct <= before) rct = before + n;
+					if (transferOffset <= before) transferOffset = before + n;
 					bool[] cancel = { false };
 					FireFragmentComplete(index, count, cancel);
 					if (cancel[0]) throw new ServiceException(610, "The upload was canceled.");
@@ -118,7 +118,7 @@ namespace CloudStorage {
 		protected internal virtual void UploadPartWithRetry(ByteBuffer fragment, long total) { OnChunkReceived(fragment, total); }
 		protected internal virtual void OnChunkReceived(ByteBuffer fragment, long total) { SendBufferedContent(fragment, total); }
 		protected internal virtual void SendBufferedContent(ByteBuffer fragment, long total) {
-			SetOtherHeaders("Content-Range: bytes " + rct + "-" + (rct + fragment.Length() - 1) + "/" + total + "\r\n");
+			SetOtherHeaders("Content-Range: bytes " + transferOffset + "-" + (transferOffset + fragment.Length() - 1) + "/" + total + "\r\n");
 			SendRequestBody(nextUrl, 5, fragment.ToArray(), fragment.Length(), true);
 		}
 		public virtual void FireFragmentComplete(int fragment, int count, bool[] cancel) {
@@ -195,13 +195,11 @@ namespace CloudStorage {
 		public void Nj(string token) { authToken = token ?? ""; }
 
 		// ---- downloads ----
-		public void eJ(bool value) { SetDownloadMode(value); }
-		public void eu(bool value) { SetFollowRedirects(value ? 1 : 0); }
+		public void SetFollowRedirects(bool value) { SetFollowRedirects(value ? 1 : 0); }
 		/// <summary>1: the body is data for the caller, not a document to parse.</summary>
 		public void Qy(int mode) { responseMode = mode; }
-		public void mA() { EndDownload(); }
 		/// <summary>Keeps the downloaded body in data and, with toLocal, writes it to the local file.</summary>
-		public void W(ByteBuffer data, bool toLocal) {
+		public void StoreResponseBody(ByteBuffer data, bool toLocal) {
 			data.Set(GetResponseBody());
 			if (toLocal && downloadStream == null && localFile.GetLength() > 0) File.WriteAllBytes(localFile.GetText(), GetResponseBody());
 		}
@@ -239,8 +237,8 @@ namespace CloudStorage {
 
 		/// <summary>Sends a request with body text (the upload source when body is "" on PUT or POST) and parses a
 		/// JSON answer into the content tree.</summary>
-		public void a(string url, int method, string body) { AL(url, method, body, true); }
-		public void AL(string url, int method, string body, bool parse) {
+		public void a(string url, int method, string body) { SendTextRequest(url, method, body, true); }
+		public void SendTextRequest(string url, int method, string body, bool parse) {
 			byte[] data = Encoding.UTF8.GetBytes(body ?? "");
 			SendRequestBody(url, method, data, data.Length, true);
 			if (parse && responseMode == 0 && GetResponseBody().Length > 0 && GetResponseHeader("Content-Type").Contains("json")) {
@@ -353,7 +351,7 @@ namespace CloudStorage {
 		/// <summary>A scratch text.</summary>
 		protected internal TextBuffer JsonValueHolder { get { return valueHolder; } }
 		protected internal bool Resumable { get { return rcv; } set { rcv = value; } }
-		protected internal long UploadOffset { get { return rct; } set { rct = value; } }
+		protected internal long UploadOffset { get { return transferOffset; } set { transferOffset = value; } }
 		protected internal bool IsTransferring { get { return N; } set { N = value; } }
 		protected internal bool Overwrite { get { return rcr; } set { rcr = value; } }
 		protected internal Stream2 UploadSource { get { return uploadStream; } set { uploadStream = value; } }
@@ -365,7 +363,7 @@ namespace CloudStorage {
 		public string GetResponseContentType() { return iu(); }
 		public void AddQueryParamLong(string name, long value) { AddQueryParam(name, value.ToString()); }
 		public void AddOptionalQueryParam(string name, string value) { AddQueryParamIfSet(name, value); }
-		public void DeliverResponse(ByteBuffer data, bool toLocal) { W(data, toLocal); }
+		public void DeliverResponse(ByteBuffer data, bool toLocal) { StoreResponseBody(data, toLocal); }
 		public void WriteTempFile(string path, bool encrypt, ByteBuffer data, Stream2 stream) { AB(path, encrypt, data, stream); }
 		public void SetRequestMode(int mode) { Qy(mode); }
 		public void PrepareUploadData(long length) { eS(length); }

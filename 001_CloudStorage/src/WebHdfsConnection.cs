@@ -296,17 +296,17 @@ namespace CloudStorage {
 			try {
 				TextBuffer url = new TextBuffer();
 				BuildUrl("OPEN", filePath, url);
-				eJ(true);
-				if (rct > 0L) Jo("offset", rct);
+				SetDownloadMode(true);
+				if (transferOffset > 0L) Jo("offset", transferOffset);
 				if (readLength > -1L) Jo("length", readLength);
-				eu(true);
+				SetFollowRedirects(true);
 				Qy(1);
-				this.AL(url.GetText(), 1, "", false); // GET
+				this.SendTextRequest(url.GetText(), 1, "", false); // GET
 			}
 			finally {
-				this.mA();
+				this.EndDownload();
 			}
-			this.W(fileData, true);
+			this.StoreResponseBody(fileData, true);
 		}
 		private FileStatus2 FindCachedStatus(string path) {
 			for (int i = 0; i < fileStatuses.Count; i++) {
