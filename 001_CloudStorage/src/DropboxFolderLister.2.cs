@@ -8,11 +8,11 @@ namespace CloudStorage
 		private async Task DeleteResourceAsync(string folderPath)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("Resource", folderPath, true, true, true, false, false, request);
+			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
 			base.K();
 			await dud.Lq();
 			await i("path", request.GetText());
-			await f("parent_rev", dwa.GetText(), 2);
+			await f("parent_rev", updateRevision.GetText(), 2);
 			await dud.LE();
 			await T(dwf ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
 		}
@@ -20,9 +20,9 @@ namespace CloudStorage
 		private async Task DownloadResourceAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("Resource", path, true, true, true, true, false, request);
+			ValidatePath("Resource", path, true, true, true, true, false, request);
 			UploadPlan options = new UploadPlan();
-			await q(request.GetText(), options);
+			await CacheEntryAsync(request.GetText(), options);
 			// An attempts value of 1 marks the item as a folder, which is sent to download_zip and
 			// never takes the export or thumbnail options.
 			bool isFolder = options.GetAttempts() == 1;
@@ -36,11 +36,11 @@ namespace CloudStorage
 			// which is the get_thumbnail case below.
 			if (!isFolder && dvz == 1)
 			{
-				o(y, request);
+				FormatThumbnailFormat(y, request);
 				await i("format", request.GetText());
-				F(dwp, request);
+				FormatThumbnailMode(dwp, request);
 				await i("mode", request.GetText());
-				T(dwq, request);
+				FormatThumbnailSize(dwq, request);
 				await i("size", request.GetText());
 			}
 			await dud.LE();
@@ -70,7 +70,7 @@ namespace CloudStorage
 				{
 					icf.q(".");
 					icf.q(options.GetKind());
-					Gh(icf);
+					OnLocalFileSet(icf);
 				}
 			}
 			switch (dvz)
@@ -95,14 +95,14 @@ namespace CloudStorage
 			{
 				icq = true;
 				eh();
-				dvo.J();
+				requestContext.J();
 				// dwv is set again before each call, so both requests run with it true.
-				dwv = true;
+				omitRequestBody = true;
 				await T("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
-				await QQ(dvo);
-				dwv = true;
+				await LoadAccountInfoAsync(requestContext);
+				omitRequestBody = true;
 				await T("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
-				await Qd(dvo);
+				await LoadSpaceAllocationAsync(requestContext);
 			}
 			finally
 			{
@@ -115,7 +115,7 @@ namespace CloudStorage
 		internal async Task GetLatestCursorAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("FolderResource", path, true, true, true, false, true, request);
+			ValidatePath("FolderResource", path, true, true, true, false, true, request);
 			TextBuffer2 url = new TextBuffer2();
 			url.Set("https://api.dropboxapi.com/2/files/list_folder");
 			url.Append("/get_latest_cursor");
@@ -137,9 +137,9 @@ namespace CloudStorage
 		private async Task ListResourceAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("Resource", path, true, true, true, true, false, request);
+			ValidatePath("Resource", path, true, true, true, true, false, request);
 			UploadPlan options = new UploadPlan();
-			await i(request.GetText(), options);
+			await ProcessEntryAsync(request.GetText(), options);
 			// j is cleared first, so it holds only the item just listed.
 			j.Clear();
 			j.Add(options);
@@ -149,22 +149,22 @@ namespace CloudStorage
 		private async Task FolderRequestAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("FolderResource", path, true, true, true, false, true, request);
-			await U(0, request.GetText(), "");
+			ValidatePath("FolderResource", path, true, true, true, false, true, request);
+			await ListFolderInternalAsync(0, request.GetText(), "");
 		}
 
 		private async Task FolderOperationAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("FolderResource", path, true, true, true, false, true, request);
-			await U(1, request.GetText(), "");
+			ValidatePath("FolderResource", path, true, true, true, false, true, request);
+			await ListFolderInternalAsync(1, request.GetText(), "");
 		}
 
 		private async Task FileOperationAsync(string path)
 		{
 			TextBuffer2 request = new TextBuffer2();
-			W("FileResource", path, true, true, true, false, false, request);
-			await U(2, request.GetText(), "");
+			ValidatePath("FileResource", path, true, true, true, false, false, request);
+			await ListFolderInternalAsync(2, request.GetText(), "");
 		}
 	}
 }

@@ -12,7 +12,7 @@ namespace CloudStorage
             await R("include_deleted", ProgressAbsolute);
             await dud.LE();
             await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, dud.r());
-            await e("/json", options);
+            await LoadMetadataAsync("/json", options);
         }
 
         public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
@@ -51,7 +51,7 @@ namespace CloudStorage
                 await dud.W("mode");
                 await dud.Lq();
                 await i(".tag", cursor);
-                await i("update", dwa.GetText());
+                await i("update", updateRevision.GetText());
                 await dud.LE();
             } else {
                 await i("mode", cursor);
@@ -87,7 +87,7 @@ namespace CloudStorage
                     rangeBuffer.Append("-\r\n");
                     SetOtherHeaders(rangeBuffer.GetText());
                 }
-                dwv = true;
+                omitRequestBody = true;
                 BeginTransfer(overwrite);
                 await SendRequestAsync2(path, 2, @"", false);
             }
@@ -97,17 +97,17 @@ namespace CloudStorage
                 SetOtherHeaders(headerBuffer.GetText());
                 FinishTransfer();
             };
-            await StartUploadAsync(dwi, overwrite);
+            await StartUploadAsync(content, overwrite);
         }
 
         public async Task LoadCachedEntryAsync(string name, UploadPlan entry) {
-            UploadPlan cachedEntry = er(name);
+            UploadPlan cachedEntry = FindPreviewEntry(name);
             if (cachedEntry != null) {
                 // Fill the caller's object from the cache instead of making a request.
                 entry.CopyFrom(cachedEntry);
                 return;
             };
-            await i(name, entry);
+            await ProcessEntryAsync(name, entry);
         }
     }
 }

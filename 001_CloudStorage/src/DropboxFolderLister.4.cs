@@ -39,7 +39,7 @@ namespace CloudStorage
                             if (isContinuation)
                                 cursor.CopyFrom(dvv);
                             else
-                                cursor.CopyFrom(dwe);
+                                cursor.CopyFrom(nextChangeMarker);
                         }
                         url.Set("https://api.dropboxapi.com/2/files/list_folder");
                         // Any cursor switches to the continue endpoint, which accepts only the
@@ -66,9 +66,9 @@ namespace CloudStorage
                 case 2:
                     {
                         // List Revisions
-                        int revisionMode = (dwb != 0) ? dwb : (Qv(path)) ? 2 : 1;
+                        int revisionMode = (dwb != 0) ? dwb : (IsId(path)) ? 2 : 1;
                         url.Set("https://api.dropboxapi.com/2/files/list_revisions");
-                        D(revisionMode, modeText);
+                        FormatRevisionsMode(revisionMode, modeText);
                         await i("path", path);
                         await i("mode", modeText.GetText());
                         if (k > 0)
@@ -97,14 +97,14 @@ namespace CloudStorage
                             await dud.W("options");
                             await dud.Lq();
                             await f("path", path, 2);
-                            U(dwm, modeText);
+                            FormatEntryState(dwm, modeText);
                             await i("file_status", modeText.GetText());
                             await ((ClientBase)this).R("filename_only", Q);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
-                            a(dwk.GetText(), ",", values);
+                            ParseValues(dwk.GetText(), ",", values);
                             await X("file_categories", values, 2);
-                            a(dwl.GetText(), ",", values);
+                            ParseValues(dwl.GetText(), ",", values);
                             await X("file_extensions", values, 2);
                             if (dwc > 0)
                             {
@@ -124,7 +124,7 @@ namespace CloudStorage
             // from an empty collection.
             if (!((iby) && (dwx == mode)) || (!isContinuation))
                 j.Clear();
-            await pY();
+            await LoadEntriesAsync();
             if (mode != 2)
             {
                 // Revision listings are single-shot and carry no cursor, so only modes 0, 1 and 3

@@ -111,7 +111,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     if (await t(path, "/url") != false)
       link.SetLocation(I());
     if (await t(path, "/link_permissions/resolved_visibility/.tag") != false)
-      link.SetChunkCount(eC(I()));
+      link.SetChunkCount(ParseVisibility(I()));
   }
 
   private async System.Threading.Tasks.Task NormalizeParentPathAsync(TextBuffer2 source) {
@@ -140,12 +140,12 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     ValidateLocalFileReadable();
     TextBuffer2 tempFile = new TextBuffer2();
     bool isTempFile = false;
-    long size = GetUploadSize(dwi);
+    long size = GetUploadSize(content);
     // Encrypted content goes to a temp file first, so the size sent must be the temp file's size
     // and not the source's.
     if ((size > 0 || UploadStream != null) && IsEncryptionConfigured()) {
       GenerateTempPath(tempFile);
-      await ProcessFileAsync(tempFile.GetText(), true, dwi, UploadStream);
+      await ProcessFileAsync(tempFile.GetText(), true, content, UploadStream);
       isTempFile = true;
       size = GetFileSize(tempFile.GetText());
     }
@@ -166,15 +166,15 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       // is cleared only after the commit succeeds.
       if (size > 0 && AutoCloseFlag) {
         iS(0);
-        await TransferFileAsync(size, dwi, tempFile.GetText());
-        await c(sourcePath, targetPath, size, arg);
+        await TransferFileAsync(size, content, tempFile.GetText());
+        await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
         await SendCommandAsync("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
         h.Clear();
       } else {
-        await c(sourcePath, targetPath, size, arg);
+        await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
-        await pm(size, tempFile.GetText());
+        await StartSessionUploadAsync(size, tempFile.GetText());
       }
       arg = null;
     } finally {

@@ -18,7 +18,7 @@ namespace CloudStorage
 				if (await CanSkipUploadAsync(filePath)) {
 					// The 2 passed here and below is the same value used for the session
 					// endpoints, so every upload path goes through one request shape.
-					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, dwi.b(), dwi.r(), true);
+					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, content.b(), content.r(), true);
 				} else {
 					await SendCommandAsync("https://content.dropboxapi.com/2/files/upload", 2, "");
 				}
@@ -108,7 +108,7 @@ namespace CloudStorage
 			if (count < 0) {
 				count = data.Length;
 			}
-			if ((dwt.x()) && !(dwu) && (dvu.Length() == 0)) {
+			if ((dwt.x()) && !(skipAuthorization) && (dvu.Length() == 0)) {
 				if (dwt.I()) {
 					await dwt.v(false);
 				}
@@ -122,15 +122,15 @@ namespace CloudStorage
 					try {
 						// Saved values are cleared for this request and put back in the finally
 						// block below, so they are only left out of this one call.
-						if (dwu) {
+						if (skipAuthorization) {
 							offsetBuilder.Set(po());
 							Ql("");
 						}
-						if (dwv) {
+						if (omitRequestBody) {
 							tagBuilder.Set(eV());
 							LX("");
 						}
-						pp(path, argBuilder);
+						BuildRequestUrl(path, argBuilder);
 						LW(argBuilder.GetText());
 						x(data, 0, count);
 						await SendWithRetryAsync(total, isLast);

@@ -40,7 +40,6 @@ namespace CloudStorage {
 		private TextBuffer2 fileName { get { return dateFormat; } }
 		private new TextBuffer2 d { get { return dateFormat; } }
 		private UploadState requestContext { get { return requestOptions; } }
-		private UploadState dvo { get { return requestOptions; } }
 		private bool dvr { get { return isFirstPage; } }
 		private bool dvs { get { return hasMore; } }
 		private bool dvt { get { return isCancelled; } }
@@ -52,7 +51,6 @@ namespace CloudStorage {
 		private bool dwg { get { return isVerbose; } }
 		private bool dwh { get { return includeDeleted; } }
 		private bool autoRename { get { return includeDeleted; } }
-		private TextBuffer2 dwa { get { return revisionId; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }
 		private int O { get { return maxResults; } }
 		private new int k { get { return maxRevisionResults; } }
@@ -68,21 +66,17 @@ namespace CloudStorage {
 		private TextBuffer2 dwl { get { return fileExtensions; } }
 		private TextBuffer2 dvv { get { return pageCursor; } }
 		private TextBuffer2 dwj { get { return continueCursor; } }
-		private TextBuffer2 dwe { get { return latestCursor; } }
 		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
 		private TextBuffer2 dwn { get { return searchCursor; } }
 		private int dwx { get { return lastListMode; } set { lastListMode = value; } }
 		private bool iby { get { return AccumulatePages; } }
 		private bool icq { get { return busy; } set { busy = value; } }
-		private ByteBuffer2 dwi { get { return content; } }
 		private ByteBuffer2 responseTarget { get { return content; } }
 		private OAuthAuthorizer dwt { get { return oauthFlow; } }
 		private TextBuffer2 dvu { get { return accessToken; } }
 		/// <summary>The request goes without the Authorization header (longpoll).</summary>
-		private bool dwu { get { return uploadStarted; } set { uploadStarted = value; } }
 		private bool skipAuthorization { get { return uploadStarted; } set { uploadStarted = value; } }
 		/// <summary>The request goes without a Content-Type (no body).</summary>
-		private bool dwv { get { return uploadFinished; } set { uploadFinished = value; } }
 		private bool omitRequestBody { get { return uploadFinished; } set { uploadFinished = value; } }
 		private ObjectList2 icp { get { return AdditionalHeaders; } }
 		private ObjectList2 dvq { get { return sharedLinks; } }
@@ -111,40 +105,19 @@ namespace CloudStorage {
 		private Task<bool> SelectPathAsync(string path) { return l(path); }
 		private Task WriteStringAsync(string name, string value) { return i(name, value); }
 		private Task WriteIntAsync(string name, int value) { return f(name, value); }
-		private int eC(string value) { return ParseVisibility(value); }
-		private bool Qv(string value) { return IsId(value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
 		private new bool eZ(string value) { return W(value) > 0 && IsValidPath(value); }
-		private UploadPlan er(string key) { return FindPreviewEntry(key); }
-		private void Gh(LocalFileHolder value) { OnLocalFileSet(value); }
 		private void ResetFields() { ResetProperties(); }
-		private void W(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
-		private void o(int value, TextBuffer2 output) { FormatThumbnailFormat(value, output); }
-		private void F(int value, TextBuffer2 output) { FormatThumbnailMode(value, output); }
-		private void T(int value, TextBuffer2 output) { FormatThumbnailSize(value, output); }
-		private void D(int value, TextBuffer2 output) { FormatRevisionsMode(value, output); }
-		private void U(int value, TextBuffer2 output) { FormatEntryState(value, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
-		private void a(string value, string delimiter, StringList2 values) { ParseValues(value, delimiter, values); }
-		private void pp(string url, TextBuffer2 output) { BuildRequestUrl(url, output); }
 		private string po() { return IR(); }
 		private void Ql(string value) { ce(value); }
 
-		private Task q(string path, UploadPlan entry) { return CacheEntryAsync(path, entry); }
-		private Task i(string path, UploadPlan entry) { return ProcessEntryAsync(path, entry); }
-		private Task e(string path, UploadPlan entry) { return LoadMetadataAsync(path, entry); }
-		private Task U(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
 		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
-		private Task pY() { return LoadEntriesAsync(); }
-		private Task QQ(UploadState sink) { return LoadAccountInfoAsync(sink); }
-		private Task Qd(UploadState sink) { return LoadSpaceAllocationAsync(sink); }
 		private Task ParseSharedLinksAsync() { return LoadSharedLinksAsync(); }
 		private Task BuildRequestAsync(TextBuffer2 path) { return CheckPathAsync(path); }
 		private Task SendRequestAsync(string fromPath, string toPath, bool copy) { return MoveOrCopyAsync(fromPath, toPath, copy); }
 		private Task UploadAsync(string path, string mode) { return UploadInternalAsync(path, mode); }
-		private Task c(string path, string mode, long size, TextBuffer2 arg) { return CommitUploadSessionAsync(path, mode, size, arg); }
-		private Task pm(long size, string tempFile) { return StartSessionUploadAsync(size, tempFile); }
 
 		/// <summary>A JSON array of strings (type 2: left out when empty).</summary>
 		private async Task X(string name, StringList2 values, int type) {

@@ -623,7 +623,7 @@ namespace CloudStorage {
             queryStart = output.IndexOf('?');
             if (queryStart > -1) {
                 StringList2 parts = new StringList2();
-                a(output.SubstringFrom(queryStart + 1), "&", parts);
+                ParseValues(output.SubstringFrom(queryStart + 1), "&", parts);
                 output.KeepRange(0, queryStart);
                 TextBuffer2 name = new TextBuffer2();
                 TextBuffer2 value = new TextBuffer2();
