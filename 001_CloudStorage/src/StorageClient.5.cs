@@ -8,18 +8,18 @@ namespace CloudStorage {
     /// Uses the record returned by mH when there is one and only requests the path otherwise.
     /// </summary>
     internal async Task FetchItem(System.String Path, FileRequestOptions Target) {
-      FileRequestOptions Result = mH(Path);
+      FileRequestOptions Result = FindWebhook(Path);
       if (Result != null) {
         Target.po(Result);
       }
       else {
-        await T(Path, Target);
+        await RefreshFolder(Path, Target);
       }
     }
     internal async Task RefreshFolder(System.String FolderPath, FileRequestOptions Fields) {
       TextBuffer2 Request = new TextBuffer2();
-      p("", FolderPath, Request);
-      if (!jV(icp, "fields")) {
+      AppendResourcePath("", FolderPath, Request);
+      if (!ContainsHeader(icp, "fields")) {
         jR("fields", defaultResourceFields.GetText());
       }
       try {
@@ -38,11 +38,11 @@ namespace CloudStorage {
         }
       } finally {
         ddb = false;
-        GE();
+        Reset();
       }
       // Reads the refreshed record only after the request, and a possible trash retry, has
       // completed.
-      await S("/json", Fields);
+      await ParseResourceAsync("/json", Fields);
     }
     internal async Task ListItems(int Mode, System.String FolderId) {
       TextBuffer2 Request = new TextBuffer2();
@@ -50,7 +50,7 @@ namespace CloudStorage {
       switch (Mode) {
         case 0:
         case 2:
-          p("/items", FolderId, Request);
+          AppendResourcePath("/items", FolderId, Request);
           if (dcl > 0) {
             jI("limit", dcl);
           }
@@ -81,7 +81,7 @@ namespace CloudStorage {
               );
           }
           // Strips every "d:" from the ancestor folder filter value before the search is sent.
-          int AncestorIndex = jG(dcc, "ancestor_folder_ids");
+          int AncestorIndex = FindHeaderIndex(dcc, "ancestor_folder_ids");
           if (AncestorIndex > -1) {
             QueryParam Ancestor = (QueryParam)dcc[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
@@ -91,7 +91,7 @@ namespace CloudStorage {
           }
           break;
         case 3:
-          p("/versions"
+          AppendResourcePath("/versions"
             , FolderId, Request);
           if (dcl > 0) {
             jI("limit", dcl
@@ -116,7 +116,7 @@ namespace CloudStorage {
         dcd.Clear(); // clear the "current" buffer, unless we're asking for more data
       }
       // Only version listings pass the id along; other modes pass an empty string.
-      await mT(Mode == 3 ? FolderId : "");
+      await LoadEntries(Mode == 3 ? FolderId : "");
       switch (Mode) {
         case 0:
           bool HasMoreResult = await l("/json/next_marker"
@@ -126,13 +126,13 @@ namespace CloudStorage {
           q(HasMoreResult && !pJ() ? ((ClientBase)this).I() : "");
           break;
         case 1:
-          await mX(dcr);
+          await UpdatePagingAsync(dcr);
           break;
         case 2:
-          await mX(V);
+          await UpdatePagingAsync(V);
           break;
         case 3:
-          await mX(dcu);
+          await UpdatePagingAsync(dcu);
           break;
       }
       // Recorded last, so the next call can tell whether it continues this mode.
@@ -181,17 +181,17 @@ namespace CloudStorage {
       }
       bool HasRole = await l("/json/role");
       if (HasRole) {
-        Sink.W(mS(((ClientBase)this).I()));
+        Sink.W(GetAdminRole(((ClientBase)this).I()));
       }
       bool HasStatus = await l("/json/status");
       if (HasStatus) {
-        Sink.H(mR(((ClientBase)this).I()));
+        Sink.H(GetDeleteRestriction(((ClientBase)this).I()));
       }
       bool HasTags = await l("/json/my_tags");
       if (HasTags) {
         StringList2 TagList = new StringList2();
         M(TagList);
-        I(TagList, ",", ics);
+        WriteJoinedValues(TagList, ",", ics);
         Sink.K(ics.GetText());
       }
       bool HasSpaceAmount = await l("/json/space_amount");
@@ -219,7 +219,7 @@ namespace CloudStorage {
         if (((CharsetHolder)this).C("web_link", ((ClientBase)this).I()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
-          await S(Request.GetText(), Entry);
+          await ParseResourceAsync(Request.GetText(), Entry);
           dcd.Add(Entry);
           FireResourceList(Entry.I(), Entry.bR(), Entry.q()
             , Entry.bl(), Entry.D(), Entry.Z(), Entry.bq(), Entry.bI(), Entry.v(), Entry.l(),

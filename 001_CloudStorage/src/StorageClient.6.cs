@@ -135,7 +135,7 @@ namespace CloudStorage {
 			{
 				StringList2 tags = new StringList2();
 				this.M(tags);
-				this.I(tags, ",", buffer);
+				this.WriteJoinedValues(tags, ",", buffer);
 				item.pw(buffer.GetText());
 			}
 			if (await this.t(prefix, "/item_status"))

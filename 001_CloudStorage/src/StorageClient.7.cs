@@ -61,7 +61,7 @@ namespace CloudStorage
                     // A resume is only assumed when the chunked-upload flag is set and the start
                     // byte is past zero; a start byte of 0 always begins a new session.
                     IsResume = Owner.AutoCloseFlag && Owner.StartByte > 0L;
-                    if (IsResume && Owner.dcp.Length() == 0) throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
+                    if (IsResume && Owner.uploadSessionUrl.Length() == 0) throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
                     Owner.ValidateLocalFileReadable();
                     SessionBody = new TextBuffer2();
                     IsSessionCreated = false;
@@ -131,7 +131,7 @@ namespace CloudStorage
                         Owner.ResetRequestState();
                         // This passes back the value saved before a resumed stream upload set it
                         // to false.
-                        Owner.JK(UseSha1);
+                        Owner.SetUsePlatformHash(UseSha1);
                     }
                 }
             }
@@ -197,7 +197,7 @@ namespace CloudStorage
                             }
                             // For a new session the folder id sits at the top level of the body
                             // rather than in a nested parent object.
-                            if (Suspend(Owner.i("folder_id", Owner.mp(Request.bn())), 4, ref state, ref step)) return false;
+                            if (Suspend(Owner.i("folder_id", Owner.StripResourcePrefix(Request.bn())), 4, ref state, ref step)) return false;
                             break;
                         case 4:
                             Resume(ref state);
@@ -227,7 +227,7 @@ namespace CloudStorage
                             break;
                         case 8:
                             Resume(ref state);
-                            if (Suspend(Owner.i("id", Owner.mp(Request.bn())), 9, ref state, ref step)) return false;
+                            if (Suspend(Owner.i("id", Owner.StripResourcePrefix(Request.bn())), 9, ref state, ref step)) return false;
                             break;
                         case 9:
                             Resume(ref state);
@@ -258,7 +258,7 @@ namespace CloudStorage
                             // no path segment because it reuses the stored session URL.
                             if (IsNewVersion && !IsResume)
                             {
-                                UrlBuilder.AppendFormat("/%s", new object[] { Owner.mp(Request.I()) });
+                                UrlBuilder.AppendFormat("/%s", new object[] { Owner.StripResourcePrefix(Request.I()) });
                             }
                             if (!IsChunked)
                             {
@@ -273,7 +273,7 @@ namespace CloudStorage
                             // The session-create response is expected to set the session URL read
                             // later at the commit step.
                             UrlBuilder.Append("/upload_sessions");
-                            if (Suspend(Owner.Z(UrlBuilder.GetText(), BodyBuilder.GetText()), 12, ref state, ref step)) return false;
+                            if (Suspend(Owner.CompleteRequestAsync(UrlBuilder.GetText(), BodyBuilder.GetText()), 12, ref state, ref step)) return false;
                             break;
                         case 12:
                             Resume(ref state);
@@ -282,7 +282,7 @@ namespace CloudStorage
                         case StepSendParts:
                             if (ResumeOffset > -1L)
                             {
-                                Owner.JK(false);
+                                Owner.SetUsePlatformHash(false);
                             }
                             // Every part is sent before the whole-file digest is computed, and the
                             // commit needs that digest.
@@ -296,7 +296,7 @@ namespace CloudStorage
                             // were sent so the digest covers the same bytes; -1 means no position
                             // was captured.
                             Owner.SeekUploadStream(ResumeOffset);
-                            Owner.b(null, SessionBody.GetText(), UseSha1, true, DigestBuilder);
+                            Owner.ComputeDigest(null, SessionBody.GetText(), UseSha1, true, DigestBuilder);
                             // The digest header must match the SHA digest of the full content or
                             // the commit is rejected.
                             RequestHeaders.Format("Digest: sha=%s\r\n", new object[] { DigestBuilder.GetText() });
@@ -308,7 +308,7 @@ namespace CloudStorage
                             }
                             Owner.SetOtherHeaders(RequestHeaders.GetText());
                             Owner.LX("application/json");
-                            if (Suspend(Owner.mI(DigestBuilder), 14, ref state, ref step)) return false;
+                            if (Suspend(Owner.ListUploadedFragmentsAsync(DigestBuilder), 14, ref state, ref step)) return false;
                             break;
                         case 14:
                             Resume(ref state);
@@ -367,7 +367,7 @@ namespace CloudStorage
                             Resume(ref state);
                             // The commit URL is built from the stored session URL rather than the
                             // upload URL built above.
-                            UrlBuilder.Set(Owner.dcp.GetText());
+                            UrlBuilder.Set(Owner.uploadSessionUrl.GetText());
                             UrlBuilder.Append("/commit");
                             Owner.dcz = true;
                             if (Suspend(Owner.SendCommandAsync(UrlBuilder.GetText(), 2, Owner.dud.r()), 25, ref state, ref step)) return false;
@@ -384,7 +384,7 @@ namespace CloudStorage
                             UrlBuilder.Append("/content");
                             // An empty If-Match value is passed for new files so that no version
                             // check is applied.
-                            if (Suspend(Owner.T(UrlBuilder.GetText(), Request.bR(), IsNewVersion ? Request.v() : "", BodyBuilder, SessionBody.GetText()), 26, ref state, ref step)) return false;
+                            if (Suspend(Owner.SendRequestAsync(UrlBuilder.GetText(), Request.bR(), IsNewVersion ? Request.v() : "", BodyBuilder, SessionBody.GetText()), 26, ref state, ref step)) return false;
                             break;
                         case 26:
                             Resume(ref state);
@@ -493,14 +493,14 @@ namespace CloudStorage
                 {
                     // The size stays -1 unless the response actually contains a size.
                     Size = -1L;
-                    if (!Owner.mq(FileName))
+                    if (!Owner.IsFileId(FileName))
                     {
                         return true;
                     }
                     QueryBuilder = new TextBuffer2();
                     // The query string is built into QueryBuilder, and the version header is sent
                     // only when the value is set.
-                    Owner.p("", FileName, QueryBuilder);
+                    Owner.AppendResourcePath("", FileName, QueryBuilder);
                     Owner.AddHeaderIfValue("version", Version);
                     Owner.AddHeader("fields", "size");
                 }

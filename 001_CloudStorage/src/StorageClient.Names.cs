@@ -26,7 +26,6 @@ namespace CloudStorage {
 		private TextBuffer2 dcj { get { return queryBuilder; } }
 		private TextBuffer2 dct { get { return sessionTimestamp; } }
 		private TextBuffer2 dcq { get { return linkBuilder; } }
-		private TextBuffer2 dcp { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
 		private TextBuffer2 itemIds { get { return bodyBuilder; } }
@@ -59,28 +58,14 @@ namespace CloudStorage {
 		private int CompareText(string a, string b) { return ((CharsetHolder)this).C(a, b); }
 		private int CompareValues(string a, string b) { return ((CharsetHolder)this).C(a, b); }
 		private void RequireValue(string value, string message) { CheckNotEmpty(value, message); }
-		private void U(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty) { ValidateParameter(parameterName, value, allowFile, allowFolder, allowEmpty); }
 		private void CheckValidResourceId(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty) { ValidateParameter(parameterName, value, allowFile, allowFolder, allowEmpty); }
-		private void p(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
 		private void BuildUrl(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
 		private void BuildResourceUrl(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }
-		private string mp(string resourceId) { return StripResourcePrefix(resourceId); }
 		private string ResolveParentId(string resourceId) { return StripResourcePrefix(resourceId); }
-		private bool mq(string resourceId) { return IsFileId(resourceId); }
-		private bool mN(string resourceId) { return IsFolderId(resourceId); }
-		private int mS(string value) { return GetAdminRole(value); }
-		private int mR(string value) { return GetDeleteRestriction(value); }
-		private FileRequestOptions mH(string id) { return FindWebhook(id); }
 		private FileRequestOptions FindItem(string id) { return FindWebhook(id); }
 		private ItemFilter GetMetadataItem(int index, string parent, string scope, string template, bool allowAnyMode) { return FindMetadataItem(index, parent, scope, template, allowAnyMode); }
 		private void GetOperationName(int operation, TextBuffer2 target) { AppendPatchOperation(operation, target); }
 		private void FormatAccessLevel(int value, TextBuffer2 target) { AppendCollaborationRole(value, target); }
-		private bool jV(ObjectList2 list, string name) { return ContainsHeader(list, name); }
-		private int jG(ObjectList2 list, string name) { return FindHeaderIndex(list, name); }
-		private void jM(string name, string value) { AddHeaderIfValue(name, value); }
-		private string cW(string name) { return GetHeaderValue(name); }
-		private void I(StringList2 values, string delimiter, TextBuffer2 output) { WriteJoinedValues(values, delimiter, output); }
-		private void GE() { Reset(); }
 		private void PrepareJsonBody() { K(); }
 		private void PrepareRequest() { K(); }
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
@@ -126,9 +111,7 @@ namespace CloudStorage {
 		private void ComputeDigest(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) {
 			ComputeFileHash(sha1 ? "SHA1" : "MD5", fileName, data, null, false, hexOutput, output);
 		}
-		private void b(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) { ComputeDigest(data, fileName, hexOutput, sha1, output); }
 		private bool eo() { return UsePlatformHash; }
-		private void JK(bool value) { SetUsePlatformHash(value); }
 		/// <summary>The thumbnail's file extension: 0 jpg, 1 png.</summary>
 		private void r(int format, TextBuffer2 output) { output.Set(format == 1 ? "png" : "jpg"); }
 		/// <summary>The thumbnail's edge in pixels for ThumbnailSize 0-6.</summary>
@@ -141,26 +124,12 @@ namespace CloudStorage {
 			output.Set(value == 3 ? "partially_synced" : value == 2 ? "not_synced" : value == 1 ? "synced" : "");
 		}
 
-		private Task S(string prefix, FileRequestOptions item) { return ParseResourceAsync(prefix, item); }
 		private Task ReadJsonIntoAsync(string prefix, FileRequestOptions item) { return ParseResourceAsync(prefix, item); }
-		private Task T(string path, FileRequestOptions item) { return RefreshFolder(path, item); }
-		private Task f(string path, FileRequestOptions item) { return FetchItem(path, item); }
 		private Task SendItemRequestAsync(FileRequestOptions item, bool nameOnly) { return ApplyResourceAsync(item, nameOnly); }
 		private Task LoadItemAsync(FileRequestOptions item, bool nameOnly) { return ApplyResourceAsync(item, nameOnly); }
-		private Task<string> mb(bool isFile) { return ParseResourceIdAsync(isFile); }
 		private Task<string> ReadFileIdAsync(bool isFile) { return ParseResourceIdAsync(isFile); }
-		private Task x(string resourceId, string scope, string template, bool isJson) { return MetadataUpdateAsync(resourceId, scope, template, isJson); }
-		private Task Y(string url, bool resume, long length) { return DownloadRangeAsync(url, resume, length); }
-		private Task<long> ee(string fileId, string version) { return ReadSizeAsync(fileId, version); }
-		private Task ep(string resourceId, bool useExistingLink) { return SetFolderAsync(resourceId, useExistingLink); }
-		private Task mC(IUserInfoSink sink) { return LoadUserInfo(sink); }
-		private Task mT(string folderId) { return LoadEntries(folderId); }
-		private Task mX(TextBuffer2 next) { return UpdatePagingAsync(next); }
 		private Task BuildRequestAsync(TextBuffer2 next) { return UpdatePagingAsync(next); }
 		private Task ReadMetadataAsync(int mode, string folderId) { return ListItems(mode, folderId); }
-		private Task mI(TextBuffer2 parts) { return ListUploadedFragmentsAsync(parts); }
-		private Task Z(string url, string body) { return CompleteRequestAsync(url, body); }
-		private Task T(string url, string fileName, string revision, TextBuffer2 attributes, string content) { return SendRequestAsync(url, fileName, revision, attributes, content); }
 
 		// ClientBase's request step, as StorageClient does it.
 		protected internal override Task WriteBytesAsync(string url, int method, byte[] data, int length, bool retry) { return UploadFragmentAsync(url, method, data, length, retry); }
