@@ -112,7 +112,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // A delta token and a next link are mutually exclusive: setting a non-empty delta token clears
     // any stored next link, and SetNextLink does the reverse, so ListResources mode 0 never sees
     // both.
-    if (I(token) > 0 && I(NodeText()) > 0) {
+    if (GetLength(token) > 0 && GetLength(NodeText()) > 0) {
       SetNextLink("");
     }
     this.deltaToken.Set(token);
@@ -208,7 +208,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // Mirror of SetDeltaToken: a non-empty next link drops the delta token. The two setters call
     // each other only when both values are non-empty, and each clears the other first, so the
     // recursion stops after one step.
-    if (I(link) > 0 && I(IsJsonContent()) > 0) {
+    if (GetLength(link) > 0 && GetLength(IsJsonContent()) > 0) {
       SetDeltaToken("");
     }
     this.nextLink.Set(link);
@@ -408,7 +408,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     // A copy needs a new name, a new parent, or both. With neither, the copy would only duplicate
     // the item in place.
-    if ((newName == null || I(newName) == 0) && (targetParentId == null || I(targetParentId) == 0)) throw new ServiceException(604, "At least one of NewName or ParentId must be specified when calling this method.");
+    if ((newName == null || GetLength(newName) == 0) && (targetParentId == null || GetLength(targetParentId) == 0)) throw new ServiceException(604, "At least one of NewName or ParentId must be specified when calling this method.");
     MoveOrCopy(targetParentId, newName, true);
   }
 
@@ -587,11 +587,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       default:
       throw new ServiceException(202, "HttpMethod must be GET, HEAD, POST, PUT, PATCH, or DELETE.");
     }
-    if (I(path) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
+    if (GetLength(path) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
     TextBuffer url = new TextBuffer();
     // A path that already starts with the endpoint is treated as an absolute URL, for example a
     // next link from a prior response. Any other path is made relative with a leading slash.
-    if (I(path) >= this.endpoint.Length() && U(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
+    if (GetLength(path) >= this.endpoint.Length() && U(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
       url.Set(path);
       absoluteUrl = decodeQuery = true;
     } else {
@@ -669,7 +669,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   private void AppendRelativePath(string path, TextBuffer url) {
-    if (I(path) == 0) return;
+    if (GetLength(path) == 0) return;
     TextBuffer normalized = new TextBuffer();
     normalized.Set(path);
     normalized.Trim();
@@ -718,11 +718,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   private void BuildResourceUrl(string action, string id, string path, string relative, string childPath, TextBuffer url) {
     BuildDriveUrl(url);
-    if (I(id) > 0) {
+    if (GetLength(id) > 0) {
       url.Append("/items/");
       url.AppendUrlEncoded(id);
       AppendRelativePath(relative, url);
-    } else if (I(path) > 0) {
+    } else if (GetLength(path) > 0) {
       url.Append("/root");
       AppendRelativePath(path, url);
     } else if (this.specialFolder.Length() > 0) {
@@ -735,7 +735,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     AppendRelativePath(childPath, url);
     // A path-addressed URL must close the path with ":" before the action, e.g.
     // "/root:/a/b:/copy". An id-addressed URL only needs "/", e.g. "/items/X/copy".
-    if (I(action) > 0) {
+    if (GetLength(action) > 0) {
       if (url.Contains(":")) {
         if (url.EndsWith("/")) {
           url.KeepRange(0, url.Length() - 1);
@@ -773,7 +773,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (copy) {
       WriteStringField("name", newName, 2);
     }
-    if (I(targetParentId) > 0) {
+    if (GetLength(targetParentId) > 0) {
       TextBuffer savedDriveId = new TextBuffer();
       TextBuffer parentRef = new TextBuffer();
       parentRef.Set(targetParentId);
@@ -848,27 +848,27 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   private int ParseQuotaState(string state) {
-    if (v(state, "normal") == 0) return 0;
-    else if (v(state, "nearing") == 0) return 1;
-    else if (v(state, "critical") == 0) return 2;
+    if (Compare(state, "normal") == 0) return 0;
+    else if (Compare(state, "nearing") == 0) return 1;
+    else if (Compare(state, "critical") == 0) return 2;
     else return 3;
   }
 
   private int ParseDriveType(string type) {
-    if (v(type, "personal") == 0) return 0;
-    else if (v(type, "business") == 0) return 1;
+    if (Compare(type, "personal") == 0) return 0;
+    else if (Compare(type, "business") == 0) return 1;
     else return 2;
   }
 
   private ResourceItem FindResource(string id, string path) {
-    bool hasId = I(id) > 0;
+    bool hasId = GetLength(id) > 0;
     int count = GetResourceCount();
     for (int i = 0; i < count; i++) {
       ResourceItem item = GetResourceAt(i);
       // An id match wins when an id is given. Otherwise the item is matched by path. Within one
       // item, a path match is also accepted when the id differs.
-      if (hasId && v(id, item.Z()) == 0) return item;
-      if (v(path, item.pj()) == 0) return item;
+      if (hasId && Compare(id, item.Z()) == 0) return item;
+      if (Compare(path, item.pj()) == 0) return item;
     }
 
     return null;
@@ -919,7 +919,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     while (count > 0) {
       for (int i = 1; i <= count; i++) {
         AppendIndexed("/json/value", i, "/@odata.type");
-        if (v("#microsoft.graph.group", base.NodeText()) == 0) {
+        if (Compare("#microsoft.graph.group", base.NodeText()) == 0) {
           AppendIndexed("/json/value", i, "/id");
           ids.q(base.NodeText());
         }
@@ -1088,7 +1088,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // one.
     for (int i = 2; i >= 0; i--) {
       item.S(i);
-      if (I(item.T()) > 0) return;
+      if (GetLength(item.T()) > 0) return;
     }
   }
 
@@ -1124,7 +1124,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (! isNew && I(item.F()) > 0) {
+    if (! isNew && GetLength(item.F()) > 0) {
       // When replacing an existing item, If-Match with its eTag makes the server refuse the
       // session if the file changed since it was listed.
       headers.AppendFormat("If-Match: %s\r\n", item.F());
@@ -1249,7 +1249,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (I(item.F()) > 0) {
+    if (GetLength(item.F()) > 0) {
       headers.AppendFormat("If-Match: %s\r\n", item.F());
     }
 
@@ -1267,7 +1267,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       HeaderWriter.jf();
       HeaderWriter.U("id", parentRef.GetText(), 2);
       HeaderWriter.jR();
-    } else if (I(item.pa()) > 0) {
+    } else if (GetLength(item.pa()) > 0) {
       parentRef.Set("/drive/root:");
       parentRef.Append(item.pa());
       HeaderWriter.K("parentReference");

@@ -129,7 +129,7 @@ namespace CloudStorage {
       // Setting a non-empty list cursor clears the change marker, and SetChangeMarker clears the
       // list cursor in turn, so at most one of the two is ever non-empty. ListResources relies on
       // that when it picks which cursor to continue from.
-      if (I(value) > 0 && I(ResetHeaderWriter()) > 0) {
+      if (GetLength(value) > 0 && GetLength(ResetHeaderWriter()) > 0) {
         SetChangeMarker("");
       }
       listCursor.Set(value);
@@ -158,7 +158,7 @@ namespace CloudStorage {
     }
 
     public void HasPath(string value) {
-      if (I(value) > 0 && !IsRevision(value)) throw new ServiceException(202, "Invalid revision Id, must start with \"rev:\".");
+      if (GetLength(value) > 0 && !IsRevision(value)) throw new ServiceException(202, "Invalid revision Id, must start with \"rev:\".");
       revisionId.Set(value);
     }
 
@@ -205,7 +205,7 @@ namespace CloudStorage {
     public void SetChangeMarker(string value) {
       // Mirror of SetListCursor: a non-empty marker empties the list cursor. The inner
       // SetListCursor("") does not recurse back, because its own guard needs a non-empty value.
-      if (I(value) > 0 && I(GetListCursor()) > 0) {
+      if (GetLength(value) > 0 && GetLength(GetListCursor()) > 0) {
         SetListCursor("");
       }
       changeMarker.Set(value);
@@ -503,7 +503,7 @@ namespace CloudStorage {
       // export format is fetched from the export endpoint.
       var isFolder = metadata.XX() == 1;
       if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
-      var isExport = (!isFolder && I(metadata.a()) > 0);
+      var isExport = (!isFolder && GetLength(metadata.a()) > 0);
       base.ResetHeaderWriter();
       HeaderWriter.jf();
       WriteRaw("path", path.GetText());
@@ -691,7 +691,7 @@ namespace CloudStorage {
     public void SendRequest(string httpMethod, string requestPath, string body) {
       var method = Y(httpMethod, 2);
       if (method != 1 && method != 2) throw new ServiceException(202, "HttpMethod must be GET or POST.");
-      if (I(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
+      if (GetLength(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
 
       var url = new TextBuffer();
       url.Set("https://api.dropboxapi.com/2");
@@ -701,7 +701,7 @@ namespace CloudStorage {
       }
       url.Append(requestPath);
       // A request without a body omits the content type.
-      if (I(body) == 0) omitContentType = true;
+      if (GetLength(body) == 0) omitContentType = true;
       H(false, -1L, false);
       SendTextRequest(url.GetText(), method, body, false);
       StoreResponseBody(uploadContent, false);
@@ -780,7 +780,7 @@ namespace CloudStorage {
       WriteRaw("path", path);
       // The update mode has to be an object that carries the revision to update from. The add and
       // overwrite modes are sent as plain strings.
-      if (v(mode, "update") == 0) {
+      if (Compare(mode, "update") == 0) {
         HeaderWriter.K("mode");
         HeaderWriter.jf();
         WriteRaw(".tag", mode);
@@ -870,14 +870,14 @@ namespace CloudStorage {
     }
 
     private ResourceMetadata FindCachedResource(string path) {
-      if (I(path) == 0) return null;
+      if (GetLength(path) == 0) return null;
 
       var index = 0;
       while (index < resources.Count) {
         var resource = (ResourceMetadata)resources[index];
         // A cached entry matches on its id, its lowercase path (compared with r) or its revision.
         // A hit avoids a get_metadata round trip before a download.
-        if (!(v(path, resource.H()) != 0 && r(path, resource.r()) != 0) || v(path, resource.n()) == 0) return resource;
+        if (!(Compare(path, resource.H()) != 0 && Compare(path, resource.r()) != 0) || Compare(path, resource.n()) == 0) return resource;
 
         index++;
       }
@@ -895,28 +895,28 @@ namespace CloudStorage {
     }
 
     private string ConvertDate(string value, string fromFormat, string toFormat) {
-      if (I(value) == 0 || I(fromFormat) == 0 || I(toFormat) == 0) return value;
+      if (GetLength(value) == 0 || GetLength(fromFormat) == 0 || GetLength(toFormat) == 0) return value;
 
       var date = new DateValue(value, fromFormat);
       return date.FormatUtc(toFormat);
     }
 
     private int ParseAccountType(string value) {
-      if (v(value, "basic") == 0) return 0;
+      if (Compare(value, "basic") == 0) return 0;
 
-      if (v(value, "pro") == 0) return 1;
+      if (Compare(value, "pro") == 0) return 1;
 
       return 2;
     }
 
     private int ParseVisibility(string value) {
-      if (v(value, "public") == 0) return 0;
+      if (Compare(value, "public") == 0) return 0;
 
-      if (v(value, "team_only") == 0) return 1;
+      if (Compare(value, "team_only") == 0) return 1;
 
-      if (v(value, "password") == 0) return 2;
+      if (Compare(value, "password") == 0) return 2;
 
-      if (v(value, "team_and_password") == 0) return 3;
+      if (Compare(value, "team_and_password") == 0) return 3;
 
       return 4;
     }
@@ -1020,7 +1020,7 @@ namespace CloudStorage {
     }
 
     private bool IsValidPath(string path) {
-      var length = I(path);
+      var length = GetLength(path);
       // A valid path is either empty or longer than "/", starts with "/", and contains no "id:".
       return length == 0 || (length > 1 && Y("/", path, 1) == 0 && !path.Contains("id:"));
     }
@@ -1028,15 +1028,15 @@ namespace CloudStorage {
     private bool IsIdPath(string path) {
       // An id path is an "id:" value with a "/" after it. IndexOf starts at 4, so a slash at index
       // 3 does not count.
-      return I(path) > 6 && Y("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
+      return GetLength(path) > 6 && Y("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
     }
 
     private bool IsId(string path) {
-      return I(path) > 3 && Y("id:", path, 3) == 0 && path.IndexOf('/') == -1;
+      return GetLength(path) > 3 && Y("id:", path, 3) == 0 && path.IndexOf('/') == -1;
     }
 
     private bool IsRevision(string value) {
-      return I(value) > 4 && Y("rev:", value, 4) == 0;
+      return GetLength(value) > 4 && Y("rev:", value, 4) == 0;
     }
 
     private void ListResources(int operation, string path, string query) {
@@ -1193,7 +1193,7 @@ namespace CloudStorage {
         target.NU(ReadLong());
       }
       SetPath("/json/allocation/.tag");
-      if (v("individual", NodeText()) == 0) {
+      if (Compare("individual", NodeText()) == 0) {
         if (PathExists("/json/allocation/allocated")) {
           target.S(ReadLong());
         }
@@ -1325,7 +1325,7 @@ namespace CloudStorage {
     private void ParseSharedLink(string path, SharedLinkInfo result) {
       if (!PathExistsWithSuffix(path, "/.tag")) throw new ServiceException(600, "Cannot parse shared link.");
 
-      result.H((v("file", NodeText()) == 0 ? 0 : 1));
+      result.H((Compare("file", NodeText()) == 0 ? 0 : 1));
       if (PathExistsWithSuffix(path, "/link_permissions/can_revoke")) {
         result.S(IsTrue());
       }

@@ -16,14 +16,11 @@ namespace CloudStorage {
 		public int GetLength(string text) { return text == null ? 0 : text.Length; }
 		public int LengthOf(string text) { return GetLength(text); }
 		public int TextLength(string text) { return GetLength(text); }
-		public int I(string text) { return GetLength(text); }
 		/// <summary>The text as an int (0 when it is none).</summary>
 		public int b(string text) { return (int)ByteArrayHelper.pK((text ?? "").Trim()); }
 		/// <summary>Ordinal comparison; null sorts as "".</summary>
 		public int Compare(string a, string b) { return string.CompareOrdinal(a ?? "", b ?? ""); }
 		public int CompareStrings(string a, string b) { return Compare(a, b); }
-		public int r(string a, string b) { return Compare(a, b); }
-		public int v(string a, string b) { return Compare(a, b); }
 		public int CompareNoCase(string a, string b) { return string.Compare(a ?? "", b ?? "", StringComparison.OrdinalIgnoreCase); }
 		public int CompareIgnoreCase(string a, string b) { return CompareNoCase(a, b); }
 
