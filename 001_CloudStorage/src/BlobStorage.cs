@@ -551,7 +551,7 @@ namespace CloudStorage {
 			if (copySourceUrl.Length () == 0) {
 				CheckContainer ();
 				this.Z (srcBlob, "SrcBlob must be specified when calling this method.", true);
-			} else if (container.Length () == 0 && ((StringUtil) this).GetLength (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
+			} else if (container.Length () == 0 && GetLength (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
 			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 
@@ -578,7 +578,7 @@ namespace CloudStorage {
 
 			// DestContainer, when given, overrides the Container property for the destination
 			// only. The source still uses Container.
-			rdf.Set (((StringUtil) this).GetLength (destContainer) > 0 ? destContainer : container.GetText ());
+			rdf.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
 			rdf.Trim ();
 			this.BuildUrl (rdf.GetText (), destBlob, url);
 			JY ("x-ms-lease-id", leaseId.GetText ());
@@ -822,7 +822,7 @@ namespace CloudStorage {
 			JB (account.GetText (), "The Account property must be set before calling this method.");
 			JB (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
 			int identifierIndex = Jg (this.queryParameters, "si");
-			if (identifierIndex < 0 || ((StringUtil) this).GetLength (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
+			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
 				JB (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 				JB (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
@@ -834,7 +834,7 @@ namespace CloudStorage {
 				JV ("sp", permissions);
 				JV ("st", startTime);
 				JV ("se", expiryTime);
-				if (((StringUtil) this).GetLength (blob) > 0) {
+				if (GetLength (blob) > 0) {
 					if (this.snapshot.Length () > 0) {
 						Jm ("snapshot", this.snapshot.GetText ());
 						Jm ("sr", "bs");
@@ -846,7 +846,7 @@ namespace CloudStorage {
 				}
 
 				resource.Set (container.GetText ());
-				if (((StringUtil) this).GetLength (blob) > 0) {
+				if (GetLength (blob) > 0) {
 					resource.Append ('/');
 					resource.Append (blob);
 				}
@@ -880,7 +880,7 @@ namespace CloudStorage {
 		public void LeaseBlob (string blob, int leaseAction, string newLeaseId, int duration) {
 			if (leaseAction < 0 || leaseAction > 4) throw new ServiceException (202, "LeaseAction must be 0, 1, 2, 3, or 4.");
 			if (leaseAction >= 1 && leaseAction <= 3 && leaseId.Length () == 0) throw new ServiceException (202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");
-			if (leaseAction == 2 && ((StringUtil) this).GetLength (newLeaseId) == 0) throw new ServiceException (202, "When LeaseAction is 2, NewLeaseId must be specified.");
+			if (leaseAction == 2 && GetLength (newLeaseId) == 0) throw new ServiceException (202, "When LeaseAction is 2, NewLeaseId must be specified.");
 			if (leaseAction == 0 && duration != - 1 && (duration < 15 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");
 			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
 			TextBuffer url = new TextBuffer ();
@@ -888,7 +888,7 @@ namespace CloudStorage {
 			Jm ("comp", "lease");
 			LeaseActionToString (leaseAction, rdf);
 			this.q ("x-ms-lease-action", rdf.GetText ());
-			if (((StringUtil) this).GetLength (blob) == 0) {
+			if (GetLength (blob) == 0) {
 				Jm ("restype", "container");
 			} else {
 				JY ("If-Match", ifMatch.GetText ());
@@ -1077,7 +1077,7 @@ namespace CloudStorage {
 				this.otherHeaders.CopyFrom (savedHeaders);
 				// If the probe found an existing blob whose type is not 0 (block), the call stops
 				// here. Committing blocks to a page or append blob would fail anyway.
-				if (((StringUtil) this).GetLength (item.Ln ()) > 0 && item.Lh () != 0) {
+				if (GetLength (item.Ln ()) > 0 && item.Lh () != 0) {
 					throw new ServiceException (604, "The specified blob is not a block blob.");
 				}
 
@@ -1088,7 +1088,7 @@ namespace CloudStorage {
 				// The probe's ETag takes precedence over the IfMatch property. The commit then
 				// succeeds only if the blob has not changed since the probe, for example ETag
 				// "0x8D1" from the probe overrides IfMatch "0x8D0".
-				JY ("If-Match", ((StringUtil) this).GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
+				JY ("If-Match", GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
 				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
 				// back. Omitting it would make the commit drop the existing metadata.
 				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
@@ -1162,12 +1162,12 @@ namespace CloudStorage {
 		/// property to be set.
 		/// </summary>
 		public void SendRequest (string httpMethod, string blob, string body) {
-			if (container.Length () == 0 && ((StringUtil) this).GetLength (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
+			if (container.Length () == 0 && GetLength (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
 			int method = Y (httpMethod, 1);
 			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			if (((StringUtil) this).GetLength (blob) > 0) {
+			if (GetLength (blob) > 0) {
 				JV ("snapshot", this.snapshot.GetText ());
 			}
 
@@ -1264,7 +1264,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			// An empty blob name targets the container's metadata instead of a blob's.
-			e (((StringUtil) this).GetLength (blob) == 0, "restype", "container");
+			e (GetLength (blob) == 0, "restype", "container");
 			Jm ("comp", "metadata");
 			JY ("x-ms-lease-id", leaseId.GetText ());
 
@@ -1328,9 +1328,9 @@ namespace CloudStorage {
 			url.Append (".blob");
 			url.Append (endpoint.GetText ());
 			url.Append ('/');
-			if (((StringUtil) this).GetLength (containerName) > 0) {
+			if (GetLength (containerName) > 0) {
 				url.Append (containerName);
-				if (((StringUtil) this).GetLength (blob) > 0) {
+				if (GetLength (blob) > 0) {
 					url.Append ('/');
 					AuthSigner.n (blob, url);
 				}
@@ -1347,7 +1347,7 @@ namespace CloudStorage {
 		/// unchanged.
 		/// </summary>
 		private void ParseBlockListString (string blockListString) {
-			if (((StringUtil) this).GetLength (blockListString) == 0) return;
+			if (GetLength (blockListString) == 0) return;
 			StringList items = new StringList ();
 			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
 			if (items.x () == 0) throw new ServiceException (202, "Malformed block list string.");
@@ -1359,7 +1359,7 @@ namespace CloudStorage {
 				else if (Y ("U:", item, 2) == 0) blockListType = 1;
 				else if (Y ("L:", item, 2) == 0) blockListType = 2;
 				else throw new ServiceException (202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
-				if (! (((StringUtil) this).GetLength (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
+				if (! (GetLength (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
 				AddBlockToList (ByteArrayHelper.eM (item, 2), blockListType);
 			}
 
@@ -1372,7 +1372,7 @@ namespace CloudStorage {
 		private BlobItem FindBlob (string name) {
 			for (int i = 0; i < blobs.Count; i ++) {
 				BlobItem item = (BlobItem) blobs [i];
-				if (((StringUtil) this).GetLength (item.LU ()) == 0 && ((StringUtil) this).Compare (name, item.Ln ()) == 0) return item;
+				if (GetLength (item.LU ()) == 0 && Compare (name, item.Ln ()) == 0) return item;
 			}
 
 			return null;
@@ -1399,9 +1399,9 @@ namespace CloudStorage {
 		}
 
 		private int ParseBlobType (string value) {
-			if (((StringUtil) this).Compare (value, "AppendBlob") == 0) {
+			if (Compare (value, "AppendBlob") == 0) {
 				return 2;
-			} else if (((StringUtil) this).Compare (value, "PageBlob") == 0) {
+			} else if (Compare (value, "PageBlob") == 0) {
 				return 1;
 			} else return 0;
 		}
@@ -1458,16 +1458,16 @@ namespace CloudStorage {
 		}
 
 		private int ParseLeaseState (string value) {
-			if (((StringUtil) this).Compare (value, "broken") == 0) return 4;
-			else if (((StringUtil) this).Compare (value, "breaking") == 0) return 3;
-			else if (((StringUtil) this).Compare (value, "expired") == 0) return 2;
-			else if (((StringUtil) this).Compare (value, "leased") == 0) return 1;
+			if (Compare (value, "broken") == 0) return 4;
+			else if (Compare (value, "breaking") == 0) return 3;
+			else if (Compare (value, "expired") == 0) return 2;
+			else if (Compare (value, "leased") == 0) return 1;
 			else return 0;
 		}
 
 		private int ParsePublicAccess (string value) {
-			if (((StringUtil) this).Compare (value, "container") == 0) return 2;
-			else if (((StringUtil) this).Compare (value, "blob") == 0) return 1;
+			if (Compare (value, "container") == 0) return 2;
+			else if (Compare (value, "blob") == 0) return 1;
 			else return 0;
 		}
 
@@ -1558,7 +1558,7 @@ namespace CloudStorage {
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
 				D ("/EnumerationResults/Blobs", i);
-				if (((StringUtil) this).Compare ("Blob", a ()) == 0) {
+				if (Compare ("Blob", a ()) == 0) {
 					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
 					item.T (containerName.GetText ());
@@ -1615,11 +1615,11 @@ namespace CloudStorage {
 					}
 
 					if (K (path.GetText (), "/Properties/LeaseStatus")) {
-						item.Jo (((StringUtil) this).Compare ("locked", this.S ()) == 0);
+						item.Jo (Compare ("locked", this.S ()) == 0);
 					}
 
 					if (K (path.GetText (), "/Properties/LeaseDuration")) {
-						item.Jm (((StringUtil) this).Compare ("infinite", this.S ()) == 0);
+						item.Jm (Compare ("infinite", this.S ()) == 0);
 					}
 
 					if (K (path.GetText (), "/Properties/LeaseState")) {
@@ -1667,7 +1667,7 @@ namespace CloudStorage {
 						int metadataCount = base.M ();
 						for (int j = 1; ! (j > metadataCount); j ++) {
 							D (path.GetText (), j);
-							if (((StringUtil) this).Compare ("x-ms-invalid-name", a ()) != 0) {
+							if (Compare ("x-ms-invalid-name", a ()) != 0) {
 								FireMetadataList (item.a (), item.Ln (), item.LU (), a (), this.S ());
 							}
 
@@ -1675,7 +1675,7 @@ namespace CloudStorage {
 
 					}
 
-				} else if (((StringUtil) this).Compare ("BlobPrefix", a ()) == 0) {
+				} else if (Compare ("BlobPrefix", a ()) == 0) {
 					e ("/EnumerationResults/Blobs", i, "/Name");
 					if (storePrefixList) {
 						this.prefixList.q (this.S ());
@@ -1758,11 +1758,11 @@ namespace CloudStorage {
 				}
 
 				if (K (path.GetText (), "/Properties/LeaseStatus")) {
-					item.H (((StringUtil) this).Compare ("locked", this.S ()) == 0);
+					item.H (Compare ("locked", this.S ()) == 0);
 				}
 
 				if (K (path.GetText (), "/Properties/LeaseDuration")) {
-					item.C (((StringUtil) this).Compare ("infinite", this.S ()) == 0);
+					item.C (Compare ("infinite", this.S ()) == 0);
 				}
 
 				if (K (path.GetText (), "/Properties/LeaseState")) {
@@ -1788,7 +1788,7 @@ namespace CloudStorage {
 					int metadataCount = base.M ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
 						D (path.GetText (), j);
-						if (((StringUtil) this).Compare ("x-ms-invalid-name", a ()) != 0) {
+						if (Compare ("x-ms-invalid-name", a ()) != 0) {
 							FireMetadataList (item.S (), "", "", a (), this.S ());
 						}
 
@@ -1836,7 +1836,7 @@ namespace CloudStorage {
 			for (int count = base.M (), i = 1; ! (i > count); i ++) {
 				PageRange range = new PageRange ();
 				D ("/PageList", i);
-				range.x (((StringUtil) this).Compare ("ClearRange", a ()) == 0);
+				range.x (Compare ("ClearRange", a ()) == 0);
 				e ("/PageList", i, "/Start");
 				range.I (this.Z ());
 				e ("/PageList", i, "/End");
@@ -1857,7 +1857,7 @@ namespace CloudStorage {
 			Jm ("comp", "block");
 			encodedId.Clear ();
 			if (this.encodeBlockIds) {
-				encodedId.Set (blockId, ((StringUtil) this).GetLength (blockId));
+				encodedId.Set (blockId, GetLength (blockId));
 			} else {
 				encodedId.Set (blockId);
 			}
@@ -2007,7 +2007,7 @@ namespace CloudStorage {
 		/// "&amp;" depending on whether the URL already has a query.
 		/// </summary>
 		private void AppendSharedAccessSignature (TextBuffer url) {
-			if (((StringUtil) this).GetLength (GetSharedAccessSignature ()) > 0) {
+			if (GetLength (GetSharedAccessSignature ()) > 0) {
 				TextBuffer signature = new TextBuffer ();
 				signature.Set (GetSharedAccessSignature ());
 				int index = signature.IndexOf ('?');
@@ -2108,7 +2108,7 @@ namespace CloudStorage {
 		/// </summary>
 		private void SetAuthorizationHeader (int method, string url) {
 			if (authorization.Length () == 0) {
-				if (((StringUtil) this).GetLength (oauth.GetAccessToken ()) > 0) {
+				if (GetLength (oauth.GetAccessToken ()) > 0) {
 					base.Nj (oauth.GetAccessToken ());
 				} else {
 					TextBuffer methodName = new TextBuffer ();
@@ -2200,7 +2200,7 @@ namespace CloudStorage {
 		/// </summary>
 		protected internal override void CheckServerError () {
 			string errorCode = eO ("x-ms-error-code");
-			if (! (((StringUtil) this).GetLength (errorCode) > 0)) return;
+			if (! (GetLength (errorCode) > 0)) return;
 			TextBuffer message = new TextBuffer ();
 			try {
 				message.Format ("Server Error [%s]: ", new object[] {

@@ -614,7 +614,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     JB(capabilities, "Capabilities cannot be empty.");
     // A prefix restriction needs a bucket restriction, so a prefix without a bucket id is rejected
     // before any request is made.
-    if (((StringUtil)this).GetLength(allowedBucketId) == 0 && ((StringUtil)this).GetLength(allowedPrefix) > 0) throw new ServiceException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
+    if (GetLength(allowedBucketId) == 0 && GetLength(allowedPrefix) > 0) throw new ServiceException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
     TextBuffer url = new TextBuffer();
     StringList capabilityList = new StringList();
     BuildApiUrl("b2_create_key", url);
@@ -651,7 +651,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     this.Z(bucketName, "BucketName must be specified when calling this method.", true);
     // An empty bucket type defaults to a private bucket.
-    if (((StringUtil)this).GetLength(bucketType) == 0) bucketType = "allPrivate";
+    if (GetLength(bucketType) == 0) bucketType = "allPrivate";
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_create_bucket", url);
@@ -1020,7 +1020,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     // Nothing is sent when there is neither a new type nor new info. This check runs before
     // authorization, so it never triggers a sign-in.
-    if (((StringUtil)this).GetLength(bucketType) == 0 && !updateInfo) return;
+    if (GetLength(bucketType) == 0 && !updateInfo) return;
 
     this.EnsureAuthorized();
 
@@ -1143,7 +1143,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void WriteFileInfo(string fieldName, bool always) 
   {
     // Updating timestamps for local files is only accomplished via file info.
-    bool includeModifiedTime = ((StringUtil)this).Compare("fileInfo", fieldName) == 0 && clientModifiedTime.Length() > 0;
+    bool includeModifiedTime = Compare("fileInfo", fieldName) == 0 && clientModifiedTime.Length() > 0;
 
     // A fileInfo or bucketInfo field with nothing in it is left out of the request entirely.
     if (!always && metadata.Count == 0 && !includeModifiedTime) return;
@@ -1247,7 +1247,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // The account's allowed prefix is used as the default name prefix, but only when the caller
     // has not set one.
-    if (((StringUtil)this).GetLength(accountInfo.x()) > 0 && namePrefix.Length() == 0) 
+    if (GetLength(accountInfo.x()) > 0 && namePrefix.Length() == 0) 
     {
       namePrefix.Set(accountInfo.x());
     }
@@ -1377,7 +1377,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         AppendIndexed("/json/files", i, "/fileName");
         // A listing by prefix also returns longer names that start with fileName, so only exact
         // name matches are kept.
-        if (((StringUtil)this).Compare(fileName, base.NodeText()) != 0) continue;
+        if (Compare(fileName, base.NodeText()) != 0) continue;
         AppendIndexed("/json/files", i, "/fileId");
         fileIds.q(base.NodeText());
       }
@@ -1640,7 +1640,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     // Events fire only when a bucket id is given. ParseFileList passes a file field there instead,
     // and a null target stores nothing.
-    bool fireEvents = ((StringUtil)this).GetLength(bucketId) > 0;
+    bool fireEvents = GetLength(bucketId) > 0;
     this.SetPath(path);
     for (int count = base.ChildCount(), i = 1; !(i > count); i++) 
     {

@@ -701,8 +701,8 @@ namespace CloudStorage {
 		/// first bad character is named in the error.
 		/// </summary>
 		private void ValidateVaultName(string name) {
-			if (name==null || ((StringUtil)this).GetLength(name) ==0) throw new ServiceException( 202, "Vault name cannot be empty.");
-			if (((StringUtil)this).GetLength(name) >255) throw new ServiceException( 202, "Vault name is too long (must be <= 255).");
+			if (name==null || GetLength(name) ==0) throw new ServiceException( 202, "Vault name cannot be empty.");
+			if (GetLength(name) >255) throw new ServiceException( 202, "Vault name is too long (must be <= 255).");
 			TextBuffer text = new TextBuffer();
 			text.SetText(name);
 			for (int i =0; i < text.GetLength(); i ++) {
@@ -1076,7 +1076,7 @@ namespace CloudStorage {
 			Stream2 stream= this.uploadStream;
 			bool ownsStream = false;
 			try {
-				if (((StringUtil)this).GetLength(path) >0) {
+				if (GetLength(path) >0) {
 					stream = new FileInputStream(path);
 					ownsStream = true;
 				} else if (this.uploadStream ==null && this.localFile.GetLength() >0) {

@@ -512,9 +512,9 @@ this.CheckSubdomain();
 if(method==null)throw new ServiceException(202,"Invalid HTTP Method.");
 // Accepts GET, POST, HEAD, PUT, DELETE or PATCH as given. An empty method falls through to GET,
 // and any other verb throws. The outer negation is what lets the five listed verbs pass.
-if(!(((StringUtil)this).Compare(method,"GET")!=0&&((StringUtil)this).Compare(method,"POST")!=0&&((StringUtil)this).Compare(method,"HEAD")!=0&&((StringUtil)this).Compare(method,"PUT")!=0&&((StringUtil)this).Compare(method,"DELETE")!=0)||((StringUtil)this).Compare(method,"PATCH")==0){
+if(!(Compare(method,"GET")!=0&&Compare(method,"POST")!=0&&Compare(method,"HEAD")!=0&&Compare(method,"PUT")!=0&&Compare(method,"DELETE")!=0)||Compare(method,"PATCH")==0){
 httpMethod.Set(method);
-}else if(((StringUtil)this).Compare(method,"")==0){
+}else if(Compare(method,"")==0){
 httpMethod.Set("GET");
 }else{
 throw new ServiceException(202,"Invalid HTTP Method.");
@@ -629,7 +629,7 @@ private SearchItem FindItem(string id){
 if(((StringUtil)this).LengthOf(id)==0)return null;else{
 for(int i=0;i<items.Count;i++){
 SearchItem item=(SearchItem)items[i];
-if(((StringUtil)this).Compare(id,item.GetId())==0)return item;
+if(Compare(id,item.GetId())==0)return item;
 }
 return null;
 }
@@ -638,7 +638,7 @@ private ShareLink FindLink(string id){
 if(((StringUtil)this).LengthOf(id)==0)return null;else{
 for(int i=0;i<links.Count;i++){
 ShareLink link=(ShareLink)links[i];
-if(((StringUtil)this).Compare(id,link.GetId())==0)return link;
+if(Compare(id,link.GetId())==0)return link;
 }
 return null;
 }
@@ -646,15 +646,15 @@ return null;
 private int ParseItemType(string value){
 // Both the full model type names and the short lowercase names are accepted. Unrecognized values
 // map to 0, the same as a file.
-if(((StringUtil)this).Compare(value,"ShareFile.Api.Models.File")==0||((StringUtil)this).Compare(value,"file")==0)return 0;else if(((StringUtil)this).Compare(value,"ShareFile.Api.Models.Folder")==0||((StringUtil)this).Compare(value,"folder")==0)return 1;else if(((StringUtil)this).Compare(value,"ShareFile.Api.Models.Link")==0||((StringUtil)this).Compare(value,"link")==0)return 2;else if(((StringUtil)this).Compare(value,"ShareFile.Api.Models.Note")==0||((StringUtil)this).Compare(value,"note")==0)return 3;else if(((StringUtil)this).Compare(value,"ShareFile.Api.Models.SymbolicLink")==0||((StringUtil)this).Compare(value,"symboliclink")==0)return 4;else return 0;
+if(Compare(value,"ShareFile.Api.Models.File")==0||Compare(value,"file")==0)return 0;else if(Compare(value,"ShareFile.Api.Models.Folder")==0||Compare(value,"folder")==0)return 1;else if(Compare(value,"ShareFile.Api.Models.Link")==0||Compare(value,"link")==0)return 2;else if(Compare(value,"ShareFile.Api.Models.Note")==0||Compare(value,"note")==0)return 3;else if(Compare(value,"ShareFile.Api.Models.SymbolicLink")==0||Compare(value,"symboliclink")==0)return 4;else return 0;
 }
 private int ParseShareType(string value){
 // Unrecognized share types map to 0 (Send).
-if(((StringUtil)this).Compare(value,"Send")==0)return 0;else if(((StringUtil)this).Compare(value,"Request")==0)return 1;else return 0;
+if(Compare(value,"Send")==0)return 0;else if(Compare(value,"Request")==0)return 1;else return 0;
 }
 private int ParseAccessLevel(string value){
 // Unrecognized access levels map to 0 (Anonymous).
-if(((StringUtil)this).Compare(value,"Anonymous")==0)return 0;else if(((StringUtil)this).Compare(value,"RequireUserInfo")==0)return 1;else if(((StringUtil)this).Compare(value,"RequireLoginEmployeesAndClients")==0)return 2;else if(((StringUtil)this).Compare(value,"RequireLoginEmployeesOnly")==0)return 3;else return 0;
+if(Compare(value,"Anonymous")==0)return 0;else if(Compare(value,"RequireUserInfo")==0)return 1;else if(Compare(value,"RequireLoginEmployeesAndClients")==0)return 2;else if(Compare(value,"RequireLoginEmployeesOnly")==0)return 3;else return 0;
 }
 private string GetUploadMethod(){
 if(Resumable)return"streamed";else return"standard";

@@ -117,7 +117,7 @@ namespace CloudStorage {
 
 		internal void WriteArray(string name, StringList values, int valueType) 
 		{
-			if ((name != null) && ((StringUtil) this).GetLength(name) > 0) {
+			if ((name != null) && GetLength(name) > 0) {
 				HeaderWriter.K(name);
 			}
 			HeaderWriter.jM();
@@ -131,7 +131,7 @@ namespace CloudStorage {
 		{
 			// Returns when the list is empty or when the name is empty or null. A null list with a
 			// non-empty name still reaches values.x().
-			if (!((name != null) && ((StringUtil) this).GetLength(name) > 0 && values != null) || values.x() == 0) return;
+			if (!((name != null) && GetLength(name) > 0 && values != null) || values.x() == 0) return;
 			this.WriteArray(name, values, valueType);
 		}
 
@@ -145,7 +145,7 @@ namespace CloudStorage {
 		{
 			// Skips the field when the name or value is null or empty, so empty strings never
 			// reach the body.
-			if (!((name != null) && ((StringUtil) this).GetLength(name) > 0 && (value != null)) || !(((StringUtil) this).GetLength(value) > 0)) return;
+			if (!((name != null) && GetLength(name) > 0 && (value != null)) || !(GetLength(value) > 0)) return;
 			HeaderWriter.U(name, value, valueType);
 		}
 

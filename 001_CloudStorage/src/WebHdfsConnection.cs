@@ -230,7 +230,7 @@ namespace CloudStorage {
 		}
 		public void SetOwner(string path, string owner, string group) {
 			this.Z(path, "Path must be specified when calling this method.", true);
-			if (((StringUtil)this).GetLength(owner) == 0 && ((StringUtil)this).GetLength(group) == 0) return; // no change
+			if (GetLength(owner) == 0 && GetLength(group) == 0) return; // no change
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETOWNER", path, url);
 			JV("owner", owner);
@@ -311,7 +311,7 @@ namespace CloudStorage {
 		private FileStatus2 FindCachedStatus(string path) {
 			for (int i = 0; i < fileStatuses.Count; i++) {
 				FileStatus2 status = (FileStatus2) fileStatuses[i];
-				if (((StringUtil) this).Compare(path, status.GetPath()) == 0) return status;
+				if (Compare(path, status.GetPath()) == 0) return status;
 			}
 			return null;
 		}
@@ -451,9 +451,9 @@ namespace CloudStorage {
 		}
 		protected internal void GetWriteLocation(string path, string op, TextBuffer location) {
 			int method = 2;
-			if (((StringUtil) this).Compare(op, "CREATE") == 0) method = 5; else if (((StringUtil) this).Compare(op, "OPEN") == 0) method = 1;
+			if (Compare(op, "CREATE") == 0) method = 5; else if (Compare(op, "OPEN") == 0) method = 1;
 			BuildUrl(op, path, location);
-			if (((StringUtil) this).Compare(op, "CREATE") == 0) {
+			if (Compare(op, "CREATE") == 0) {
 				Jm("overwrite", this.rcr ? "true" : "false");
 				JV("permission", this.createPermission.GetText());
 			}
