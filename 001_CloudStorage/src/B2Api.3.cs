@@ -57,7 +57,7 @@ namespace CloudStorage {
             jy(keyName, "KeyName must be specified when calling this method.");
             jy(capabilities, "Capabilities cannot be empty.");
             // A prefix limit without a bucket limit is rejected before any request is built.
-            if (W(bucketId) == 0 && W(allowedPrefix) > 0) throw new ApiException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
+            if (GetLength(bucketId) == 0 && GetLength(allowedPrefix) > 0) throw new ApiException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
             TextBuffer2 request = new TextBuffer2();
             StringList2 capabilityList = new StringList2();
             W("b2_create_key", request);
@@ -88,7 +88,7 @@ namespace CloudStorage {
             await pd();
             W(bucketName, "BucketName must be specified when calling this method.", true);
             // An empty bucket type falls back to "allPrivate".
-            if (W(bucketType) == 0) bucketType = "allPrivate";
+            if (GetLength(bucketType) == 0) bucketType = "allPrivate";
             TextBuffer2 request = new TextBuffer2();
             W("b2_create_bucket", request);
             K();

@@ -752,7 +752,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// shouldFire is decided once, before the loop, from eventTarget.
 	/// </summary>
 	private void AddMetadataList(String path, String eventTarget, String eventContext, ObjectList2 entries) {
-		bool shouldFire = base.W(eventTarget) > 0;
+		bool shouldFire = base.GetLength(eventTarget) > 0;
 		base.v(path);
 		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
 		// from 1 to count inclusive, and a count of 0 runs no passes.

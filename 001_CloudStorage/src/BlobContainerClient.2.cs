@@ -61,7 +61,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       ByteRange pr = new ByteRange();
       H("/PageList", i);
       // A range is marked cleared only when its element name compares equal to "ClearRange".
-      pr.W(((CharsetHolder)this).C("ClearRange", base.q()) == 0);
+      pr.W(((CharsetHolder)this).CompareNames("ClearRange", base.q()) == 0);
 
       U("/PageList", i, "/Start");
       pr.l(base.Z());
@@ -433,7 +433,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   /// </summary>
   private void AppendSasQuery(TextBuffer2 url)
   {
-    if (base.W(this.GetEtagCondition()) > 0) {
+    if (base.GetLength(this.GetEtagCondition()) > 0) {
       TextBuffer2 signature = new TextBuffer2();
       signature.Set(this.GetEtagCondition());
       int pos = signature.IndexOf('?');
@@ -535,7 +535,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // credentials object, then a shared-key signature built from the method, the headers and the
     // account key.
     if (copySource.Length() == 0) {
-      if (base.W(credentials.M()) > 0) {
+      if (base.GetLength(credentials.M()) > 0) {
         base.GB(credentials.M());
       } else {
         TextBuffer2 cns = new TextBuffer2();
@@ -579,7 +579,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   protected internal override void CheckServerError()
   {
     string errorCode = GetHeaderValue("x-ms-error-code");
-    if (!(base.W(errorCode) > 0))
+    if (!(base.GetLength(errorCode) > 0))
       return;
 
     TextBuffer2 message = new TextBuffer2();

@@ -141,14 +141,14 @@ namespace CloudStorage{
 				cmy.CopyFrom(request);
 				// A blob that already exists must be a block blob; an empty tag means nothing was
 				// found and the check is skipped.
-				if(((CharsetHolder)(this)).W(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
+				if(((CharsetHolder)(this)).GetLength(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
 				py(sourceName);
 				blockListRequest = new TextBuffer2();
 				U(clw.GetText(), blobName, blockListRequest);
 				AddHeader("comp", "blocklist");
 				// The ETag from the properties lookup is preferred over the caller's If-Match
 				// value, so the commit fails if the blob changed in between.
-				AddRequestHeaderIfNotEmpty("If-Match", ((CharsetHolder)(this)).W(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.GetText());
+				AddRequestHeaderIfNotEmpty("If-Match", ((CharsetHolder)(this)).GetLength(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.GetText());
 				pm(cmr ? k : uploadOptions);
 				if(blobProperties.IsReady()){AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());}
 				// Stored blob properties are carried over only when the caller set no x-ms-blob-
@@ -221,7 +221,7 @@ namespace CloudStorage{
 			// Renew, change and release all act on an existing lease, so the stored lease ID is
 			// required for them.
 			if(leaseAction >= 1 && leaseAction <= 3 && cmi.Length() == 0){throw new ApiException(202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");}
-			if(leaseAction == 2 && ((CharsetHolder)(this)).W(proposedLeaseId) == 0){throw new ApiException(202, "When LeaseAction is 2, NewLeaseId must be specified.");}
+			if(leaseAction == 2 && ((CharsetHolder)(this)).GetLength(proposedLeaseId) == 0){throw new ApiException(202, "When LeaseAction is 2, NewLeaseId must be specified.");}
 			// A new lease lasts 15 to 60 seconds, or -1 for infinite; a break period may be 0 to
 			// 60, or -1 to leave the header out.
 			if(leaseAction == 0 && duration != -1 && (duration < 15 || duration > 60)){throw new ApiException(202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");}
@@ -236,7 +236,7 @@ namespace CloudStorage{
 				((TransferBase)(this)).AddRequestHeader("x-ms-lease-action", ExtraBuffer.GetText());
 				// An empty resource name targets the container's lease, which takes the container
 				// restype instead of an If-Match condition.
-				if(((CharsetHolder)(this)).W(resourceName) == 0){
+				if(((CharsetHolder)(this)).GetLength(resourceName) == 0){
 					AddHeader("restype", "container");
 				}else{
 					AddRequestHeaderIfNotEmpty("If-Match", a.GetText());

@@ -54,7 +54,7 @@ namespace CloudStorage {
               if (hasLeaseInfo) {
                 // Locked only when the lease status compares equal to "locked"; any other text, or
                 // a missing element, leaves the flag unset.
-                container.SetLocked(((CharsetHolder)Owner).C("locked", Owner.I()) == 0);
+                container.SetLocked(((CharsetHolder)Owner).CompareNames("locked", Owner.I()) == 0);
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseDuration"), 4)) return;
             }
@@ -63,7 +63,7 @@ namespace CloudStorage {
               if (this.hasInfiniteLease) {
                 // Dirty is set from the lease duration being "infinite"; the comparison result of
                 // 0 means the strings match.
-                container.SetDirty(((CharsetHolder)Owner).C("infinite", Owner.I()) == 0);
+                container.SetDirty(((CharsetHolder)Owner).CompareNames("infinite", Owner.I()) == 0);
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseState"), 5)) return;
             }
@@ -117,7 +117,7 @@ namespace CloudStorage {
               for (listingIndex = 1; listingIndex <= listingLimit; listingIndex++) {
                 Owner.H(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
-                if (((CharsetHolder)Owner).C("x-ms-invalid-name", Owner.q()) != 0) {
+                if (((CharsetHolder)Owner).CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
                   Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.I());
                 }
               }
@@ -195,7 +195,7 @@ namespace CloudStorage {
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
-              blockList.Z(blockData, ((CharsetHolder)owner).W(blockData));
+              blockList.Z(blockData, ((CharsetHolder)owner).GetLength(blockData));
             } else {
               blockList.Set(blockData);
             }

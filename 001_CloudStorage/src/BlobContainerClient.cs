@@ -316,9 +316,9 @@ namespace CloudStorage {
       uri.Append('/');
       // The blob name is only looked at inside the container branch, so a blob given without a
       // container is left out of the address.
-      if (base.W(container) > 0) {
+      if (base.GetLength(container) > 0) {
         uri.Append(container);
-        if (base.W(blob) > 0) {
+        if (base.GetLength(blob) > 0) {
           uri.Append('/');
           SharedKeySigner.C(blob, uri);
         }
@@ -327,7 +327,7 @@ namespace CloudStorage {
     }
     private void ApplyBlockList(string value) {
       // An empty value returns before anything is cleared, so the current block list is kept.
-      if (base.W(value) == 0) return;
+      if (base.GetLength(value) == 0) return;
       StringList2 items = new StringList2();
       SplitValues(value, blockListSeparator.GetText(), items, false, false, true);
       if (items.U() == 0) throw new ApiException(202, "Malformed block list string.");
@@ -340,7 +340,7 @@ namespace CloudStorage {
         // The prefix is checked before the length, so an item of just "C:" passes here and fails
         // on the block Id check below.
         if (l("C:", item, 2) == 0) listType = 0; else if (l("U:", item, 2) == 0) listType = 1; else if (l("L:", item, 2) == 0) listType = 2; else throw new ApiException(202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
-        if (!(base.W(item) > 2)) throw new ApiException(202, "Malformed block string; each item must include a block Id.");
+        if (!(base.GetLength(item) > 2)) throw new ApiException(202, "Malformed block string; each item must include a block Id.");
         // With the default separator, "C:abc,L:def" adds two blocks, of types 0 and 2.
         this.AddBlockToList(StringUtil2.md(item, 2), listType);
       }
@@ -350,7 +350,7 @@ namespace CloudStorage {
         RequestContext entry = (RequestContext)this.blobs[index];
         // Only entries with an empty prefix can match, and the first match is returned; null means
         // none matched.
-        if (base.W(entry.GetPrefix()) == 0 && ((CharsetHolder)this).C(name, entry.GetTag()) == 0) return entry;
+        if (base.GetLength(entry.GetPrefix()) == 0 && ((CharsetHolder)this).CompareNames(name, entry.GetTag()) == 0) return entry;
       }
       return null;
     }
@@ -364,9 +364,9 @@ namespace CloudStorage {
     }
     private int ParseBlobType(string value) {
       // Any unrecognised or missing type maps to 0, which WriteBlobType writes back as BlockBlob.
-      if (((CharsetHolder)this).C(value, "AppendBlob") == 0) {
+      if (((CharsetHolder)this).CompareNames(value, "AppendBlob") == 0) {
         return 2;
-      } else if (((CharsetHolder)this).C(value, "PageBlob") == 0) {
+      } else if (((CharsetHolder)this).CompareNames(value, "PageBlob") == 0) {
         return 1;
       } else return 0;
     }
@@ -419,11 +419,11 @@ namespace CloudStorage {
     }
     private int ParseLeaseState(string value) {
       // Any state not listed, including a missing header, maps to 0.
-      if (((CharsetHolder)this).C(value, "broken") == 0) return 4; else if (((CharsetHolder)this).C(value, "breaking") == 0) return 3; else if (((CharsetHolder)this).C(value, "expired") == 0) return 2; else if (((CharsetHolder)this).C(value, "leased") == 0) return 1; else return 0;
+      if (((CharsetHolder)this).CompareNames(value, "broken") == 0) return 4; else if (((CharsetHolder)this).CompareNames(value, "breaking") == 0) return 3; else if (((CharsetHolder)this).CompareNames(value, "expired") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "leased") == 0) return 1; else return 0;
     }
     private int ParsePublicAccess(string value) {
       // A missing or unknown access value maps to 0.
-      if (((CharsetHolder)this).C(value, "container") == 0) return 2; else if (((CharsetHolder)this).C(value, "blob") == 0) return 1; else return 0;
+      if (((CharsetHolder)this).CompareNames(value, "container") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "blob") == 0) return 1; else return 0;
     }
     private void WriteIncrementOperation(int operation, TextBuffer2 output) {
       switch (operation) {

@@ -962,7 +962,7 @@ namespace CloudStorage
 								}
 								// An empty path is rejected here. This also makes the
 								// requestPath[0] read below safe.
-								if (((CharsetHolder)this.owner).W(this.requestPath) == 0)
+								if (((CharsetHolder)this.owner).GetLength(this.requestPath) == 0)
 								{
 									throw new ApiException(202, "RequestPath must not be empty.");
 								}
@@ -970,7 +970,7 @@ namespace CloudStorage
 								// A path that starts with the eob prefix is taken as a full URL.
 								// It is used unchanged and sets eox and eov. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
-								if (((CharsetHolder)this.owner).W(this.requestPath) >= this.owner.eob.Length() && ((CharsetHolder)this.owner).W(this.owner.eob.GetText(), this.requestPath, this.owner.eob.Length()) == 0)
+								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.eob.Length() && ((CharsetHolder)this.owner).W(this.owner.eob.GetText(), this.requestPath, this.owner.eob.Length()) == 0)
 								{
 									this.urlBuilder.Set(this.requestPath);
 									this.owner.eox = (this.owner.eov = true);

@@ -78,7 +78,7 @@ namespace CloudStorage {
 					for (loopIndex = 2; loopIndex >= 0; loopIndex--)
 					{
 						Sink.W(loopIndex);
-						if (((CharsetHolder)Owner).W(Sink.r()) > 0)
+						if (((CharsetHolder)Owner).GetLength(Sink.r()) > 0)
 							break;
 					}
 				}
@@ -306,7 +306,7 @@ namespace CloudStorage {
 					headerBuffer.Append("\r\n");
 				// When the session is not an overwrite and the item has a non-empty K value, that
 				// value is sent as If-Match, so the request only applies to the expected version.
-				if (!isOverwrite && ((CharsetHolder)Owner).W(Sink.K()) > 0)
+				if (!isOverwrite && ((CharsetHolder)Owner).GetLength(Sink.K()) > 0)
 					headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Sink.K() });
 				if (isOverwrite)
 					Owner.X("createUploadSession", Sink.pp(), requestBuffer);

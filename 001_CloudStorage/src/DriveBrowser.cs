@@ -125,7 +125,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public void SetDriveId(string value)
   {
-      if (W(value) > 0 && W(GetParentId()) > 0)
+      if (GetLength(value) > 0 && GetLength(GetParentId()) > 0)
       {
           SetParentId("");
       }
@@ -255,7 +255,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   public void SetParentId(string value)
   {
       // Mirrors SetDriveId so that at most one of the two is ever non-empty.
-      if (W(value) > 0 && W(GetDriveId()) > 0)
+      if (GetLength(value) > 0 && GetLength(GetDriveId()) > 0)
       {
           SetDriveId("");
       }
@@ -407,7 +407,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private void AppendDriveUrl(string path, TextBuffer2 url)
   {
-      if (base.W(path) == 0) return;
+      if (base.GetLength(path) == 0) return;
       TextBuffer2 normalized = new TextBuffer2();
       normalized.Set(path);
       normalized.Trim();
@@ -483,13 +483,13 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void BuildItemPath(string action, string itemId, string path, string itemSubPath, string extraPath, TextBuffer2 url)
   {
       AppendDriveRoot(url);
-      if (base.W(itemId) > 0)
+      if (base.GetLength(itemId) > 0)
       {
           url.Append("/items/");
           url.AppendUrlEncoded(itemId);
           AppendDriveUrl(itemSubPath, url);
       }
-      else if (base.W(path) > 0)
+      else if (base.GetLength(path) > 0)
       {
           url.Append("/root");
           AppendDriveUrl(path, url);
@@ -504,7 +504,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           url.Append("/root");
       }
       AppendDriveUrl(extraPath, url);
-      if (base.W(action) > 0)
+      if (base.GetLength(action) > 0)
       {
           // A path address must be closed with ':' before an action. For example
           // "/me/drive/root:/a.txt" plus "content" gives "/me/drive/root:/a.txt:/content".
@@ -529,9 +529,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private int ParseRiskLevel(string value)
   {
-      if (((CharsetHolder)this).C(value, "normal") == 0) return 0;
-      else if (((CharsetHolder)this).C(value, "nearing") == 0) return 1;
-      else if (((CharsetHolder)this).C(value, "critical") == 0) return 2;
+      if (((CharsetHolder)this).CompareNames(value, "normal") == 0) return 0;
+      else if (((CharsetHolder)this).CompareNames(value, "nearing") == 0) return 1;
+      else if (((CharsetHolder)this).CompareNames(value, "critical") == 0) return 2;
       else return 3;
   }
   
@@ -540,8 +540,8 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private int ParseAccountType(string value)
   {
-      if (((CharsetHolder)this).C(value, "personal") == 0) return 0;
-      else if (((CharsetHolder)this).C(value, "business") == 0) return 1;
+      if (((CharsetHolder)this).CompareNames(value, "personal") == 0) return 0;
+      else if (((CharsetHolder)this).CompareNames(value, "business") == 0) return 1;
       else return 2;
   }
   
@@ -551,12 +551,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private ItemSink FindResource(string id, string name)
   {
-      bool hasId = base.W(id) > 0;
+      bool hasId = base.GetLength(id) > 0;
       for (int count = GetResourceCount(), index = 0; index < count; index++)
       {
           ItemSink resource = GetResourceAt(index);
-          if (hasId && ((CharsetHolder)this).C(id, resource.GetIssuer()) == 0) return resource;
-          if (((CharsetHolder)this).C(name, resource.GetCertificate()) == 0) return resource;
+          if (hasId && ((CharsetHolder)this).CompareNames(id, resource.GetIssuer()) == 0) return resource;
+          if (((CharsetHolder)this).CompareNames(name, resource.GetCertificate()) == 0) return resource;
       }
       return null;
   }

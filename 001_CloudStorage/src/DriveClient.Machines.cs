@@ -49,7 +49,7 @@ namespace CloudStorage {
 				c.K();
 				c.RequestJson.StartObject(null);
 				await c.f("name", o, 2);
-				if (c.W(b) > 0) {
+				if (c.GetLength(b) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, b);
 					c.RequestJson.EndArray();
@@ -107,7 +107,7 @@ namespace CloudStorage {
 				c.RequestJson.StartObject(null);
 				await c.i("name", een);
 				await c.i("mimeType", "application/vnd.google-apps.folder");
-				if (c.W(f) > 0) {
+				if (c.GetLength(f) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, f);
 					c.RequestJson.EndArray();
@@ -165,7 +165,7 @@ namespace CloudStorage {
 				c.RequestJson.StartObject(null);
 				await c.i("name", eep);
 				c.RequestJson.EndObject();
-				c.SetQueryParameter("requestId", c.W(S) > 0 ? S : Guid.NewGuid().ToString());
+				c.SetQueryParameter("requestId", c.GetLength(S) > 0 ? S : Guid.NewGuid().ToString());
 				c.SetQueryParameter("fields", "id");
 				await c.SendCommandAsync("/drive/v3/drives", 2, c.RequestJson.GetOutput());
 				return c.Text("/json/id");
@@ -297,7 +297,7 @@ namespace CloudStorage {
 				// exported (ExportFileStateMachine), any other file downloaded with alt=media (DownloadFileStateMachine).
 				DriveClient c = J;
 				c.RequireResourceId(eet, "Must specify a resource Id when calling this method.", true);
-				if (c.W(e) > 0) c.SetLocalFile(e);
+				if (c.GetLength(e) > 0) c.SetLocalFile(e);
 				UploadRequest info = new UploadRequest();
 				await c.FetchFileMetadata(eet, "id,mimeType,name,size", info);
 				if (info.e().StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
@@ -1326,9 +1326,9 @@ namespace CloudStorage {
 				c.ResetJsonWriter();
 				c.RequestJson.StartObject(null);
 				await c.f("name", MimeType, 2);
-				await c.f("mimeType", c.W(File.e()) > 0 ? File.e() : c.mimeType.GetText(), 2);
+				await c.f("mimeType", c.GetLength(File.e()) > 0 ? File.e() : c.mimeType.GetText(), 2);
 				await c.f("description", File.GetMethod(), 2);
-				if (!Trashed && c.W(FileName) > 0) {
+				if (!Trashed && c.GetLength(FileName) > 0) {
 					StringList2 parents = new StringList2();
 					c.AddFieldsQuery(FileName, ",", parents);
 					c.RequestJson.StartArray("parents");
@@ -1482,9 +1482,9 @@ namespace CloudStorage {
 				// The resource is updated from the record (its content when LocalFile or data is set); targetId and targetName,
 				// when given, name the file and its new name.
 				DriveClient c = client;
-				if (c.W(targetId) > 0) options.SetToken(targetId);
+				if (c.GetLength(targetId) > 0) options.SetToken(targetId);
 				c.RequireResourceId(options.GetToken(), "Must specify a resource Id when calling this method.", true);
-				await c.SaveResourceAsync("", c.W(targetName) > 0 ? targetName : options.GetTitle(), options, true);
+				await c.SaveResourceAsync("", c.GetLength(targetName) > 0 ? targetName : options.GetTitle(), options, true);
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine) {

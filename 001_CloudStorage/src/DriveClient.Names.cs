@@ -61,9 +61,9 @@ namespace CloudStorage {
 
 		// Checks.
 		private void RequireResourceId(string value, string message, bool invalidConfig) { ThrowIfEmpty(value, message, invalidConfig); }
-		private int RequireResourceId(string value) { return W(value); }
+		private int RequireResourceId(string value) { return GetLength(value); }
 		private void RequireName(string value, string message) { CheckNotEmpty(value, message); }
-		private int LengthOf(string value) { return W(value); }
+		private int LengthOf(string value) { return GetLength(value); }
 
 		// Query parameters (AdditionalHeaders) and the request.
 		private void SetQueryParameter(string name, string value) { AddHeader(name, value); }

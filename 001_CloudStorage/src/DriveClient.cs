@@ -225,7 +225,7 @@ namespace CloudStorage
 			// Account email and client id are kept apart. When both the new email and the stored
 			// client id pass the W(...) > 0 test, the client id is set to an empty string before
 			// the email is stored.
-			if ((this.W(value) > 0) && (this.W(this.GetClientId()) > 0))
+			if ((this.GetLength(value) > 0) && (this.GetLength(this.GetClientId()) > 0))
 				this.SetClientId("");
 			this.accountEmail.Set(value);
 		}
@@ -338,7 +338,7 @@ namespace CloudStorage
 			// This mirrors SetAccountEmail: a client id that passes the W test empties a stored
 			// account email that also passes it. Both setters must keep this rule in step, or
 			// setting one value will no longer clear the other.
-			if ((this.W(value) > 0) && (this.W(this.GetAccountEmail()) > 0))
+			if ((this.GetLength(value) > 0) && (this.GetLength(this.GetAccountEmail()) > 0))
 				this.SetAccountEmail("");
 			clientId.Set(value);
 		}
@@ -950,7 +950,7 @@ namespace CloudStorage
 			for (int i = 0; i < fileList.Count; i++)
 			{
 				UploadRequest entry = (UploadRequest)fileList[i];
-				if (base.C(name, entry.GetToken()) == 0)
+				if (base.CompareNames(name, entry.GetToken()) == 0)
 					return entry;
 			}
 			return null;
@@ -962,7 +962,7 @@ namespace CloudStorage
 		private int GetDriveScopeIndex(string scope)
 		{
 			int result;
-			if (base.C(scope, "drive") != 0)
+			if (base.CompareNames(scope, "drive") != 0)
 				result = 0;
 			else
 				result = 1;
@@ -1032,23 +1032,23 @@ namespace CloudStorage
 		/// </summary>
 		private int GetRoleLevel(string role)
 		{
-			if (base.C(role, "organizer") == 0)
+			if (base.CompareNames(role, "organizer") == 0)
 			{
 				return 5;
 			}
-			else if (base.C(role, "fileOrganizer") == 0)
+			else if (base.CompareNames(role, "fileOrganizer") == 0)
 			{
 				return 4;
 			}
-			else if (base.C(role, "owner") == 0)
+			else if (base.CompareNames(role, "owner") == 0)
 			{
 				return 3;
 			}
-			else if (base.C(role, "writer") == 0)
+			else if (base.CompareNames(role, "writer") == 0)
 			{
 				return 2;
 			}
-			else if (base.C(role, "commenter") == 0)
+			else if (base.CompareNames(role, "commenter") == 0)
 			{
 				return 1;
 			}
@@ -1090,15 +1090,15 @@ namespace CloudStorage
 		/// </summary>
 		private int GetPermissionTypeLevel(string type)
 		{
-			if (base.C(type, "anyone") == 0)
+			if (base.CompareNames(type, "anyone") == 0)
 			{
 				return 3;
 			}
-			else if (base.C(type, "domain") == 0)
+			else if (base.CompareNames(type, "domain") == 0)
 			{
 				return 2;
 			}
-			else if (base.C(type, "group") == 0)
+			else if (base.CompareNames(type, "group") == 0)
 			{
 				return 1;
 			}

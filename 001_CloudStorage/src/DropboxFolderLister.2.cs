@@ -28,7 +28,7 @@ namespace CloudStorage
 			bool isFolder = options.GetAttempts() == 1;
 			if (isFolder && !dvs)
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
-			bool exportRequired = !isFolder && W(options.GetKind()) > 0;
+			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
 			base.K();
 			await dud.Lq();
 			await i("path", request.GetText());

@@ -47,7 +47,7 @@ namespace CloudStorage
             await i("path", folderPath);
             // Update mode is sent as an object with a .tag and the revision, while other modes are
             // a plain string.
-            if (C(cursor, @"update") == 0) {
+            if (CompareNames(cursor, @"update") == 0) {
                 await dud.W("mode");
                 await dud.Lq();
                 await i(".tag", cursor);

@@ -99,14 +99,14 @@ namespace CloudStorage {
 		private string GetText() { return I(); }
 		private long GetLong() { return Z(); }
 		private int ChildCount() { return C(); }
-		private int Compare(string a, string b) { return ((CharsetHolder)this).C(a, b); }
-		private int LengthOf(string value) { return W(value); }
+		private int Compare(string a, string b) { return ((CharsetHolder)this).CompareNames(a, b); }
+		private int LengthOf(string value) { return GetLength(value); }
 		private Task<bool> HasPathAsync(string path) { return l(path); }
 		private Task<bool> SelectPathAsync(string path) { return l(path); }
 		private Task WriteStringAsync(string name, string value) { return i(name, value); }
 		private Task WriteIntAsync(string name, int value) { return f(name, value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
-		private new bool eZ(string value) { return W(value) > 0 && IsValidPath(value); }
+		private new bool eZ(string value) { return GetLength(value) > 0 && IsValidPath(value); }
 		private void ResetFields() { ResetProperties(); }
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
@@ -130,7 +130,7 @@ namespace CloudStorage {
 
 		/// <summary>Converts a time text from one format to another (an empty format leaves it as it is).</summary>
 		private string f(string value, string fromFormat, string toFormat) {
-			if (W(value) == 0 || W(fromFormat) == 0 || W(toFormat) == 0) return value ?? "";
+			if (GetLength(value) == 0 || GetLength(fromFormat) == 0 || GetLength(toFormat) == 0) return value ?? "";
 			DateTime time;
 			if (!DateTime.TryParseExact(value, fromFormat, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out time)) return value;
 			return time.ToString(toFormat, CultureInfo.InvariantCulture);

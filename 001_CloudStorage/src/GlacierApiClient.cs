@@ -761,9 +761,9 @@ namespace CloudStorage
 		private void ValidateVaultName(string name)
 		{
 			// Vault names must be 1 to 255 characters of ASCII letters, digits, '.', '-' or '_'.
-			if (name == null || W(name) == 0)
+			if (name == null || GetLength(name) == 0)
 				throw new ApiException(202, "Vault name cannot be empty.");
-			if (W(name) > 255)
+			if (GetLength(name) > 255)
 				throw new ApiException(202, "Vault name is too long (must be <= 255).");
 
 			TextBuffer2 buffer = new TextBuffer2();
@@ -831,11 +831,11 @@ namespace CloudStorage
 		}
 		private int ParseStatusCode(string value)
 		{
-			if (C(value, "InProgress") == 0)
+			if (CompareNames(value, "InProgress") == 0)
 				return 1;
-			else if (C(value, "Succeeded") == 0)
+			else if (CompareNames(value, "Succeeded") == 0)
 				return 2;
-			else if (C(value, "Failed") == 0)
+			else if (CompareNames(value, "Failed") == 0)
 				return 3;
 			return 0;
 		}
@@ -857,9 +857,9 @@ namespace CloudStorage
 		}
 		private int ParseJobAction(string value)
 		{
-			if (C(value, "ArchiveRetrieval") == 0)
+			if (CompareNames(value, "ArchiveRetrieval") == 0)
 				return 0;
-			else if (C(value, "InventoryRetrieval") == 0)
+			else if (CompareNames(value, "InventoryRetrieval") == 0)
 				return 1;
 			return 0;
 		}
@@ -1176,7 +1176,7 @@ namespace CloudStorage
 			bool ownsStream = false;
 			try {
 				try {
-					if (W(fileName) > 0)
+					if (GetLength(fileName) > 0)
 					{
 						stream = new FileUploadStream(fileName);
 						ownsStream = true;

@@ -36,7 +36,7 @@ base.GB(value);
  AdditionalHeaders.Clear();
  int queryIndex;
  if (operation == 8) {
-  if (this.W(primaryItemId.GetText()) != 0) {
+  if (this.GetLength(primaryItemId.GetText()) != 0) {
    url.Set(primaryItemId.GetText());
   }
   else {
@@ -162,7 +162,7 @@ AddHeader("$expand", "Settings");
      url.Append("/Users([USERID])");
 break;
    case 19:
-     if (W(emailAddress.GetText()) == 0) {
+     if (GetLength(emailAddress.GetText()) == 0) {
        url.Append("/Users([USERID])");
      }
      else {
@@ -410,12 +410,12 @@ AddHeaderIfValue("type", userListType.GetText());
     shareBody.C("\",\r\n");
   }
   // Title and expiration appear only when set, so the server defaults stay in force.
-  if (W(options.S()) != 0) {
+  if (GetLength(options.S()) != 0) {
    shareBody.C("\"Title\":\"");
    shareBody.C(options.S());
    shareBody.C("\",\r\n");
   }
-  if (W(options.r()) != 0) {
+  if (GetLength(options.r()) != 0) {
    shareBody.C("\"ExpirationDate\":\"");
    shareBody.C(options.r());
    shareBody.C("\",\r\n");

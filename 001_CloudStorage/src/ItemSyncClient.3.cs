@@ -50,11 +50,11 @@ namespace CloudStorage {
 			if (method == null) throw new ApiException(202, "Invalid HTTP Method.");
 			// Only these six methods are accepted as given. Each comparison must return zero for a
 			// match, and any other non-empty name falls through to the error.
-			if (((CharsetHolder)this).C(method, "GET") == 0 || ((CharsetHolder)this).C(method, "POST") == 0 || ((CharsetHolder)this).C(method, "HEAD") == 0 || ((CharsetHolder)this).C(method, "PUT") == 0 || ((CharsetHolder)this).C(method, "DELETE") == 0 || ((CharsetHolder)this).C(method, "PATCH") == 0)
+			if (((CharsetHolder)this).CompareNames(method, "GET") == 0 || ((CharsetHolder)this).CompareNames(method, "POST") == 0 || ((CharsetHolder)this).CompareNames(method, "HEAD") == 0 || ((CharsetHolder)this).CompareNames(method, "PUT") == 0 || ((CharsetHolder)this).CompareNames(method, "DELETE") == 0 || ((CharsetHolder)this).CompareNames(method, "PATCH") == 0)
 			{
 				customMethod.Set(method);
 			}
-			else if (((CharsetHolder)this).C(method, "") == 0)
+			else if (((CharsetHolder)this).CompareNames(method, "") == 0)
 			{
 				customMethod.Set("GET");
 			}
@@ -64,7 +64,7 @@ namespace CloudStorage {
 			}
 			// The path is checked after the method, so a bad method is reported first even when
 			// the path is also empty.
-			if (W(path) == 0) throw new ApiException(202, "RequestPath must not be empty.");
+			if (GetLength(path) == 0) throw new ApiException(202, "RequestPath must not be empty.");
 			customPath.Set(path);
 			shareBody.v(content);
 			// Request options are set before command 26 runs, and the body is read into bodyBuffer

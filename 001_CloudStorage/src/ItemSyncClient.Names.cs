@@ -118,7 +118,7 @@ namespace CloudStorage {
     /// <summary>Reads the file to upload (path, else the upload stream) into the upload buffer; false when there
     /// is neither.</summary>
     private async Task<bool> LoadFileAsync(string path) {
-      if (W(path) > 0) {
+      if (GetLength(path) > 0) {
         bodyBuffer.I(System.IO.File.ReadAllBytes(path));
         return true;
       }

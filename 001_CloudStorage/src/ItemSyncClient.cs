@@ -310,14 +310,14 @@ namespace CloudStorage
 		/// </summary>
 		private ItemDetailWriter FindShareItem(string aa)
 		{
-			if (W(aa) == 0)
+			if (GetLength(aa) == 0)
 			{
 				return null;
 			}
 			for (int ad = 0; ad < shareItems.Count; ad++)
 			{
 				ItemDetailWriter af = (ItemDetailWriter)shareItems[ad];
-				if (base.C(aa, af.r()) == 0)
+				if (base.CompareNames(aa, af.r()) == 0)
 				{
 					return af;
 				}
@@ -326,14 +326,14 @@ namespace CloudStorage
 		}
 		private LinkOptionsData FindEntity(string aa)
 		{
-			if (W(aa) == 0)
+			if (GetLength(aa) == 0)
 			{
 				return null;
 			}
 			for (int ad = 0; ad < entityList.Count; ad++)
 			{
 				LinkOptionsData af = (LinkOptionsData)entityList[ad];
-				if (base.C(aa, af.J()) == 0)
+				if (base.CompareNames(aa, af.J()) == 0)
 				{
 					return af;
 				}
@@ -390,23 +390,23 @@ namespace CloudStorage
 		/// </summary>
 		private int ParseItemType(string aa)
 		{
-			if (base.C(aa, "ShareFile.Api.Models.File") == 0 || base.C(aa, "file") == 0)
+			if (base.CompareNames(aa, "ShareFile.Api.Models.File") == 0 || base.CompareNames(aa, "file") == 0)
 			{
 				return 0;
 			}
-			if (base.C(aa, "ShareFile.Api.Models.Folder") == 0 || base.C(aa, "folder") == 0)
+			if (base.CompareNames(aa, "ShareFile.Api.Models.Folder") == 0 || base.CompareNames(aa, "folder") == 0)
 			{
 				return 1;
 			}
-			if (base.C(aa, "ShareFile.Api.Models.Link") == 0 || base.C(aa, "link") == 0)
+			if (base.CompareNames(aa, "ShareFile.Api.Models.Link") == 0 || base.CompareNames(aa, "link") == 0)
 			{
 				return 2;
 			}
-			if (base.C(aa, "ShareFile.Api.Models.Note") == 0 || base.C(aa, "note") == 0)
+			if (base.CompareNames(aa, "ShareFile.Api.Models.Note") == 0 || base.CompareNames(aa, "note") == 0)
 			{
 				return 3;
 			}
-			if (base.C(aa, "ShareFile.Api.Models.SymbolicLink") == 0 || base.C(aa, "symboliclink") == 0)
+			if (base.CompareNames(aa, "ShareFile.Api.Models.SymbolicLink") == 0 || base.CompareNames(aa, "symboliclink") == 0)
 			{
 				return 4;
 			}
@@ -417,11 +417,11 @@ namespace CloudStorage
 		/// </summary>
 		private int ParseRequestType(string aa)
 		{
-			if (base.C(aa, "Send") == 0)
+			if (base.CompareNames(aa, "Send") == 0)
 			{
 				return 0;
 			}
-			if (base.C(aa, "Request") == 0)
+			if (base.CompareNames(aa, "Request") == 0)
 			{
 				return 1;
 			}
@@ -432,19 +432,19 @@ namespace CloudStorage
 		/// </summary>
 		private int ParseAccessLevel(string aa)
 		{
-			if (base.C(aa, "Anonymous") == 0)
+			if (base.CompareNames(aa, "Anonymous") == 0)
 			{
 				return 0;
 			}
-			if (base.C(aa, "RequireUserInfo") == 0)
+			if (base.CompareNames(aa, "RequireUserInfo") == 0)
 			{
 				return 1;
 			}
-			if (base.C(aa, "RequireLoginEmployeesAndClients") == 0)
+			if (base.CompareNames(aa, "RequireLoginEmployeesAndClients") == 0)
 			{
 				return 2;
 			}
-			if (base.C(aa, "RequireLoginEmployeesOnly") == 0)
+			if (base.CompareNames(aa, "RequireLoginEmployeesOnly") == 0)
 			{
 				return 3;
 			}

@@ -152,7 +152,7 @@ namespace CloudStorage
 			string text;
 			// Without a stream or a file name, the in-memory text goes straight to the parser and
 			// the parser reset below is skipped.
-			if (inputStream == null && W(inputFile) <= 0)
+			if (inputStream == null && GetLength(inputFile) <= 0)
 			{
 				await parser.jM(inputText);
 				return;
@@ -162,7 +162,7 @@ namespace CloudStorage
 				await parser.@is();
 				// A non-empty file name wins over a stream set through SetSourceAsync, and the
 				// stream opened here is always closed afterwards.
-				if (W(inputFile) > 0)
+				if (GetLength(inputFile) > 0)
 				{
 					inputStream = new FileUploadStream(inputFile);
 					closeInput = true;
@@ -555,7 +555,7 @@ namespace CloudStorage
 		{
 			if (!outputStarted)
 			{
-				if (W(outputFile) > 0)
+				if (GetLength(outputFile) > 0)
 				{
 					FileInfo fileInfo = new FileInfo(outputFile);
 					// The existence check applies only to a named output file. ProcessAsync resets

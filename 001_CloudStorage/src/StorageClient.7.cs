@@ -302,7 +302,7 @@ namespace CloudStorage
                             RequestHeaders.Format("Digest: sha=%s\r\n", new object[] { DigestBuilder.GetText() });
                             // If-Match is added only for a new version with a non-empty value, so
                             // the commit succeeds only while the stored version still matches.
-                            if (IsNewVersion && Owner.W(Request.v()) > 0)
+                            if (IsNewVersion && Owner.GetLength(Request.v()) > 0)
                             {
                                 RequestHeaders.AppendFormat("If-Match: %s\r\n", new object[] { Request.v() });
                             }

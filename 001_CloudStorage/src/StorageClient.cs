@@ -230,7 +230,7 @@ namespace CloudStorage
         {
             // The value passes if it fits any one of the allowed forms. An empty value passes only
             // when allowEmpty is set.
-            bool valid = (allowEmpty && base.W(value) == 0)
+            bool valid = (allowEmpty && base.GetLength(value) == 0)
                     || (allowFile && this.IsFileId(value))
                     || (allowFolder && this.IsFolderId(value));
             if (valid)
@@ -245,13 +245,13 @@ namespace CloudStorage
         {
             // An empty id returns null without searching. Otherwise the first matching webhook in
             // list order is returned.
-            if (base.W(id) == 0)
+            if (base.GetLength(id) == 0)
                 return null;
 
             for (int i = 0; i < webhookList.Count; i++)
             {
                 FileRequestOptions webhook = (FileRequestOptions)webhookList[i];
-                if (((CharsetHolder)this).C(id, webhook.I()) == 0)
+                if (((CharsetHolder)this).CompareNames(id, webhook.I()) == 0)
                     return webhook;
             }
 
@@ -263,29 +263,29 @@ namespace CloudStorage
         /// </summary>
         private int GetAdminRole(string value)
         {
-            if (((CharsetHolder)this).C(value, "admin") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "admin") == 0)
                 return 2;
-            if (((CharsetHolder)this).C(value, "coadmin") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "coadmin") == 0)
                 return 1;
             return 0;
         }
 
         private int GetDeleteRestriction(string value)
         {
-            if (((CharsetHolder)this).C(value, "cannot_delete_edit_upload") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "cannot_delete_edit_upload") == 0)
                 return 3;
-            if (((CharsetHolder)this).C(value, "cannot_delete_edit") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "cannot_delete_edit") == 0)
                 return 2;
-            if (((CharsetHolder)this).C(value, "inactive") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "inactive") == 0)
                 return 1;
             return 0;
         }
 
         private int GetCollaborationRole(string value)
         {
-            if (((CharsetHolder)this).C(value, "collaborators") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "collaborators") == 0)
                 return 2;
-            if (((CharsetHolder)this).C(value, "company") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "company") == 0)
                 return 1;
             return 0;
         }
@@ -353,11 +353,11 @@ namespace CloudStorage
 
         private int GetSyncState(string value)
         {
-            if (((CharsetHolder)this).C(value, "partially_synced") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "partially_synced") == 0)
                 return 3;
-            if (((CharsetHolder)this).C(value, "not_synced") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "not_synced") == 0)
                 return 2;
-            if (((CharsetHolder)this).C(value, "synced") == 0)
+            if (((CharsetHolder)this).CompareNames(value, "synced") == 0)
                 return 1;
             return 0;
         }
@@ -427,12 +427,12 @@ namespace CloudStorage
         private bool IsFolderId(string id)
         {
             // A bare "d:" with nothing after it is not taken as a folder id.
-            return base.W(id) > 2 && l("d:", id, 2) == 0;
+            return base.GetLength(id) > 2 && l("d:", id, 2) == 0;
         }
 
         private bool IsFileId(string id)
         {
-            return base.W(id) > 2 && l("f:", id, 2) == 0;
+            return base.GetLength(id) > 2 && l("f:", id, 2) == 0;
         }
 
         private string EscapeJsonPointer(string value)
@@ -551,7 +551,7 @@ namespace CloudStorage
                     TextBuffer2 values = new TextBuffer2();
                     for (JsonNode child = node.S(); null != child; child = child.n())
                     {
-                        if (base.W(child.Z()) > 0)
+                        if (base.GetLength(child.Z()) > 0)
                         {
                             if (values.Length() > 0) values.Append(',');
                             values.Append(child.Z());

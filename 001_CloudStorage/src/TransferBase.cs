@@ -320,13 +320,13 @@ namespace CloudStorage {
     }
 
     protected internal int ParseHttpMethod(string method, int defaultAction) {
-      if (((CharsetHolder)this).C("GET", method) == 0) return 1;
-      else if (((CharsetHolder)this).C("POST", method) == 0) return 2;
-      else if (((CharsetHolder)this).C("HEAD", method) == 0) return 3;
-      else if (((CharsetHolder)this).C("PUT", method) == 0) return 5;
-      else if (((CharsetHolder)this).C("DELETE", method) == 0) return 6;
-      else if (((CharsetHolder)this).C("PATCH", method) == 0) return 7;
-      else if (((CharsetHolder)this).C("MOVE", method) == 0) return 8;
+      if (((CharsetHolder)this).CompareNames("GET", method) == 0) return 1;
+      else if (((CharsetHolder)this).CompareNames("POST", method) == 0) return 2;
+      else if (((CharsetHolder)this).CompareNames("HEAD", method) == 0) return 3;
+      else if (((CharsetHolder)this).CompareNames("PUT", method) == 0) return 5;
+      else if (((CharsetHolder)this).CompareNames("DELETE", method) == 0) return 6;
+      else if (((CharsetHolder)this).CompareNames("PATCH", method) == 0) return 7;
+      else if (((CharsetHolder)this).CompareNames("MOVE", method) == 0) return 8;
       else return defaultAction;
     }
 
@@ -519,7 +519,7 @@ namespace CloudStorage {
       bool closeOutput;
       bool streamCipher;
 
-      if (data == null && W(GetLocalFilePath()) == 0) throw new ApiException(508, "Must provide either a file or data to encrypt/decrypt.");
+      if (data == null && GetLength(GetLocalFilePath()) == 0) throw new ApiException(508, "Must provide either a file or data to encrypt/decrypt.");
 
       // Initialize encryption mechanism.
       System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
@@ -562,7 +562,7 @@ namespace CloudStorage {
           throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
         }
 
-        if (W(GetLocalFilePath()) > 0) {
+        if (GetLength(GetLocalFilePath()) > 0) {
           bool fileExists = new FileInfo(GetLocalFilePath()).Y();
           if (fileExists && !GetOverwrite()) {
             throw new ApiException(608, "LocalFile exists and Overwrite is set to False.");
@@ -666,7 +666,7 @@ namespace CloudStorage {
             input = null;
           }
           if (closeOutput && output != null) {
-            if ((object)output is ByteBuffer3 && !encrypt && W(GetLocalFilePath()) == 0) {
+            if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
               data.I(((ByteBuffer3)(object)output).r());
             }
             output.uy();
@@ -784,7 +784,7 @@ namespace CloudStorage {
     }
 
     protected internal long GetFileSize(string path) {
-      if (W(path) > 0) {
+      if (GetLength(path) > 0) {
         return new FileInfo(path).b();
       }
       else return 0L;
@@ -915,7 +915,7 @@ namespace CloudStorage {
     }
 
     protected internal async System.Threading.Tasks.Task<bool> CanSkipUploadAsync(string remotePath) {
-      if (W(remotePath) > 0) {
+      if (GetLength(remotePath) > 0) {
         ((FormUploader)this).U(remotePath);
         return false;
       }
@@ -970,8 +970,8 @@ namespace CloudStorage {
 
       bool ownsFile = false;
       FileUploadStream fileStream = null;
-      if (W(fileName) > 0 || UploadStream == null && LocalFileStore.uz() > 0) {
-        string path = W(fileName) > 0 ? fileName : GetLocalFilePath();
+      if (GetLength(fileName) > 0 || UploadStream == null && LocalFileStore.uz() > 0) {
+        string path = GetLength(fileName) > 0 ? fileName : GetLocalFilePath();
         try {
           fileStream = new FileUploadStream(path);
           if (StartByte > 0L) fileStream.uG(StartByte);
@@ -1319,7 +1319,7 @@ namespace CloudStorage {
     }
 
     protected internal void AddRequestHeaderIfNotEmpty(string name, string value) {
-      if (value != null && W(value) > 0) AddRequestHeader(name, value);
+      if (value != null && GetLength(value) > 0) AddRequestHeader(name, value);
     }
 
     protected internal void AddHeaderInt(string name, int value) {
@@ -1348,7 +1348,7 @@ namespace CloudStorage {
     }
 
     private void AddHeaderEntry(ObjectList2 headers, QueryParam header, bool allowDuplicates) {
-      if (W(header.x()) == 0) return;
+      if (GetLength(header.x()) == 0) return;
       int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.x());
       if (index >= 0) ((QueryParam)headers[index]).e(header.I());
       else headers.Add(header);
@@ -1363,7 +1363,7 @@ namespace CloudStorage {
     }
 
     protected internal void AddHeaderIfValue(string name, string value) {
-      AddHeaderIf(value != null && W(value) > 0, name, value);
+      AddHeaderIf(value != null && GetLength(value) > 0, name, value);
     }
 
     protected internal bool ContainsHeader(ObjectList2 headers, string name) {
@@ -1409,7 +1409,7 @@ namespace CloudStorage {
     }
 
     protected internal void SplitValues(string value, string delimiter, StringList2 values, bool trimParts, bool keepEmpty, bool allowDuplicates) {
-      if (W(value) == 0) return;
+      if (GetLength(value) == 0) return;
       HeaderParser2 parser = new HeaderParser2(value, delimiter, false);
       parser.M(!keepEmpty);
       values.Y();
@@ -1427,7 +1427,7 @@ namespace CloudStorage {
     }
 
     protected internal void AppendValues(string value, string delimiter, TextBuffer2 output) {
-      if (W(value) == 0) return;
+      if (GetLength(value) == 0) return;
       StringList2 values = new StringList2();
       ParseValues(value, delimiter, values);
       WriteJoinedValues(values, delimiter, output);
@@ -1456,7 +1456,7 @@ namespace CloudStorage {
     }
 
     protected internal void ThrowIfEmpty(string value, string message, bool invalidConfig) {
-      if (value == null || W(value) == 0) throw new ApiException(invalidConfig ? 604 : 202, message);
+      if (value == null || GetLength(value) == 0) throw new ApiException(invalidConfig ? 604 : 202, message);
     }
 
     public override void FireEndTransfer(int direction) {

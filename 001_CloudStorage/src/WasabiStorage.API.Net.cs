@@ -195,7 +195,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
     xml.K(false);
 
     // A zero result from W selects bucket compliance; any other value writes object compliance.
-    if (W(path) == 0) {
+    if (GetLength(path) == 0) {
       // this is a bucket data object (bucket compliance)
       xml.r("BucketComplianceConfiguration");
       xml.b("Status", this.bucketCompliance.b());

@@ -343,7 +343,7 @@ namespace CloudStorage
 
 		public async Task SetOwnerAsync(String path, String owner, String group) {
 			ThrowIfEmpty(path, "Path must be specified when calling this method.", true);
-			if (!(W(owner) == 0 && W(group) == 0)) {
+			if (!(GetLength(owner) == 0 && GetLength(group) == 0)) {
 				TextBuffer2 url = new TextBuffer2();
 				BuildOperationUrl("SETOWNER", path, url);
 				AddHeaderIfValue("owner", owner);
@@ -459,7 +459,7 @@ namespace CloudStorage
 		private FileStatus FindCachedFileStatus(String path) {
 			for (int index = 0; index < fileStatuses.Count; index++) {
 				FileStatus status = (FileStatus)fileStatuses[index];
-				if (C(path, status.x()) == 0) {
+				if (CompareNames(path, status.x()) == 0) {
 					return status;
 				}
 			}
@@ -651,13 +651,13 @@ namespace CloudStorage
 
 		protected internal async Task GetCreateLocationAsync(String path, String op, TextBuffer2 location) {
 			int method = 2;
-			if (C(op, "CREATE") == 0)
+			if (CompareNames(op, "CREATE") == 0)
 				method = 5;
-			else if (C(op, "OPEN") == 0)
+			else if (CompareNames(op, "OPEN") == 0)
 				method = 1;
 
 			BuildOperationUrl(op, path, location);
-			if (C(op, "CREATE") == 0) {
+			if (CompareNames(op, "CREATE") == 0) {
 				AddHeader("overwrite", (Overwrite ? "true" : "false"));
 				AddHeaderIfValue("permission", createPermission.GetText());
 			}

@@ -132,7 +132,7 @@ namespace CloudStorage {
         public void SetFilePath(string value) {
             // A file path and a file Id are not held together. Setting a path, when this check
             // passes, clears any Id first; SetFileId does the reverse.
-            if (this.W(value) > 0 && this.W(GetFileId()) > 0) {
+            if (this.GetLength(value) > 0 && this.GetLength(GetFileId()) > 0) {
                 SetFileId("");
             }
             filePath.Set(value);
@@ -159,7 +159,7 @@ namespace CloudStorage {
             // Only a non-empty value is checked. IsRevision needs the "rev:" prefix and at least
             // one character after it. A rejected value throws and leaves the stored revision
             // unchanged.
-            if (this.W(value) > 0 && !IsRevision(value)) throw new ApiException(202, "Invalid revision Id, must start with \"rev:\".");
+            if (this.GetLength(value) > 0 && !IsRevision(value)) throw new ApiException(202, "Invalid revision Id, must start with \"rev:\".");
             revisionId.Set(value);
         }
         public int GetListRevisionsMode() {
@@ -202,7 +202,7 @@ namespace CloudStorage {
         public void SetFileId(string value) {
             // Mirror of SetFilePath. Here the clearing goes through SetFilePath, so it runs that
             // setter's own check as well.
-            if (this.W(value) > 0 && this.W(GetFilePath()) > 0) {
+            if (this.GetLength(value) > 0 && this.GetLength(GetFilePath()) > 0) {
                 this.SetFilePath("");
             }
             fileId.Set(value);
@@ -449,10 +449,10 @@ namespace CloudStorage {
             // An empty key returns null without scanning. Otherwise entries are tried in list
             // order and the first one the test accepts is returned, so an earlier entry wins over
             // a later duplicate. Null is returned when none matches.
-            if (this.W(key) == 0) return null; else {
+            if (this.GetLength(key) == 0) return null; else {
                 for (int index = 0; index < previewEntries.Count; index++) {
                     UploadPlan entry = (UploadPlan)previewEntries[index];
-                    if (!(((CharsetHolder)this).C(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || ((CharsetHolder)this).C(key, entry.b()) == 0) return entry;
+                    if (!(((CharsetHolder)this).CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || ((CharsetHolder)this).CompareNames(key, entry.b()) == 0) return entry;
                 }
                 return null;
             }
@@ -463,7 +463,7 @@ namespace CloudStorage {
         private string BuildQueryUrl(string url, string name, string value) {
             // The url is returned untouched, and no UrlBuilder is made, when url, name or value is
             // empty. An empty value therefore adds no parameter.
-            if (!(this.W(url) != 0 && this.W(name) != 0) || this.W(value) == 0) return url; else {
+            if (!(this.GetLength(url) != 0 && this.GetLength(name) != 0) || this.GetLength(value) == 0) return url; else {
                 UrlBuilder builder = new UrlBuilder(url, name);
                 return builder.D(value);
             }
@@ -471,12 +471,12 @@ namespace CloudStorage {
         private int ParseAccountType(string value) {
             // "basic" gives 0 and "pro" gives 1. Any other string gives 2, so an unknown type
             // reads as 2 rather than failing.
-            if (((CharsetHolder)this).C(value, "basic") == 0) return 0; else if (((CharsetHolder)this).C(value, "pro") == 0) return 1; else return 2;
+            if (((CharsetHolder)this).CompareNames(value, "basic") == 0) return 0; else if (((CharsetHolder)this).CompareNames(value, "pro") == 0) return 1; else return 2;
         }
         private int ParseVisibility(string value) {
             // Any string not listed, "shared_folder_only" included, parses to 4. FormatVisibility
             // writes 4 back as "shared_folder_only".
-            if (((CharsetHolder)this).C(value, "public") == 0) return 0; else if (((CharsetHolder)this).C(value, "team_only") == 0) return 1; else if (((CharsetHolder)this).C(value, "password") == 0) return 2; else if (((CharsetHolder)this).C(value, "team_and_password") == 0) return 3; else return 4;
+            if (((CharsetHolder)this).CompareNames(value, "public") == 0) return 0; else if (((CharsetHolder)this).CompareNames(value, "team_only") == 0) return 1; else if (((CharsetHolder)this).CompareNames(value, "password") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "team_and_password") == 0) return 3; else return 4;
         }
         private void FormatVisibility(int value, TextBuffer2 output) {
             switch (value) {
@@ -566,7 +566,7 @@ namespace CloudStorage {
             }
         }
         private bool IsValidPath(string value) {
-            int length = this.W(value);
+            int length = this.GetLength(value);
             // An empty value counts as valid. Otherwise the value must be longer than one
             // character, so "/" alone fails. It must also begin with "/" and contain "id:"
             // nowhere, which keeps Id forms off the plain-path route.
@@ -577,16 +577,16 @@ namespace CloudStorage {
             // start index lies past the end of the string. IndexOf from index 4 returns -1 or a
             // position of 4 or more, so the last test holds only when a '/' follows the prefix.
             // For example "id:abc/x" passes, while "id:abc" does not and is left to IsId.
-            return this.W(value) > 6 && l("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
+            return this.GetLength(value) > 6 && l("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
         }
         private bool IsId(string value) {
             // Counterpart of IsIdPath: here the value may contain no '/' at all, so a value passes
             // at most one of the two tests.
-            return this.W(value) > 3 && l("id:", value, 3) == 0 && value.IndexOf('/') == -1;
+            return this.GetLength(value) > 3 && l("id:", value, 3) == 0 && value.IndexOf('/') == -1;
         }
         private bool IsRevision(string value) {
             // Used by SetRevisionId and ValidatePath. "rev:" on its own fails the length test.
-            return this.W(value) > 4 && l("rev:", value, 4) == 0;
+            return this.GetLength(value) > 4 && l("rev:", value, 4) == 0;
         }
         private System.Threading.Tasks.Task ListFolderInternalAsync(int mode, string path, string query) {
             return ListFolder(mode, path, query);
