@@ -53,7 +53,7 @@ namespace CloudStorage {
   internal async Task UpdateBucketAsync(string bucketId,string bucketType,bool includeBucketInfo) {
    // Nothing is sent when there is no bucket type and no bucket info, so an empty update never
    // makes an API call.
-   if(((CharsetHolder)this).GetLength(bucketType)==0&&!includeBucketInfo)return;
+   if(GetLength(bucketType)==0&&!includeBucketInfo)return;
    await pd();
    W(bucketId,"BucketId must be specified when calling this method.",true);
    TextBuffer2 request = new TextBuffer2();

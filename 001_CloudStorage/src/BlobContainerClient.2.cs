@@ -61,7 +61,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       ByteRange pr = new ByteRange();
       H("/PageList", i);
       // A range is marked cleared only when its element name compares equal to "ClearRange".
-      pr.W(((CharsetHolder)this).CompareNames("ClearRange", base.q()) == 0);
+      pr.W(CompareNames("ClearRange", base.q()) == 0);
 
       U("/PageList", i, "/Start");
       pr.l(base.Z());

@@ -181,7 +181,7 @@ namespace CloudStorage {
       for (int index = 1; index <= count; index++) {
         string item = "/EnumerationResults/Blobs/[" + index + "]";
         H("/EnumerationResults/Blobs", index);
-        if (((CharsetHolder)this).CompareNames("BlobPrefix", base.q()) == 0) {
+        if (CompareNames("BlobPrefix", base.q()) == 0) {
           if (await n(item, "/Name")) {
             cmn.b(I());
             FirePrefixList(I());
@@ -207,8 +207,8 @@ namespace CloudStorage {
         if (await n(properties, "/Content-Type")) blob.SetCulture(I());
         if (await n(properties, "/Creation-Time")) blob.SetSubject(I());
         if (await n(properties, "/Etag")) blob.SetNote(I());
-        if (await n(properties, "/LeaseStatus")) blob.SetReady(((CharsetHolder)this).CompareNames("locked", I()) == 0);
-        if (await n(properties, "/LeaseDuration")) blob.SetClosed(((CharsetHolder)this).CompareNames("infinite", I()) == 0);
+        if (await n(properties, "/LeaseStatus")) blob.SetReady(CompareNames("locked", I()) == 0);
+        if (await n(properties, "/LeaseDuration")) blob.SetClosed(CompareNames("infinite", I()) == 0);
         if (await n(properties, "/LeaseState")) blob.SetRetries(ParseLeaseState(I()));
         if (await n(properties, "/Last-Modified")) blob.SetAlias(ResolveRelativeUri(I(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
         if (await n(properties, "/BlobType")) blob.SetLevel(ParseBlobType(I()));
@@ -221,7 +221,7 @@ namespace CloudStorage {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
             H(item + "/Metadata", entry);
-            if (((CharsetHolder)this).CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), I());
+            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), I());
           }
         }
       }

@@ -350,7 +350,7 @@ namespace CloudStorage {
         RequestContext entry = (RequestContext)this.blobs[index];
         // Only entries with an empty prefix can match, and the first match is returned; null means
         // none matched.
-        if (base.GetLength(entry.GetPrefix()) == 0 && ((CharsetHolder)this).CompareNames(name, entry.GetTag()) == 0) return entry;
+        if (base.GetLength(entry.GetPrefix()) == 0 && CompareNames(name, entry.GetTag()) == 0) return entry;
       }
       return null;
     }
@@ -364,9 +364,9 @@ namespace CloudStorage {
     }
     private int ParseBlobType(string value) {
       // Any unrecognised or missing type maps to 0, which WriteBlobType writes back as BlockBlob.
-      if (((CharsetHolder)this).CompareNames(value, "AppendBlob") == 0) {
+      if (CompareNames(value, "AppendBlob") == 0) {
         return 2;
-      } else if (((CharsetHolder)this).CompareNames(value, "PageBlob") == 0) {
+      } else if (CompareNames(value, "PageBlob") == 0) {
         return 1;
       } else return 0;
     }
@@ -419,11 +419,11 @@ namespace CloudStorage {
     }
     private int ParseLeaseState(string value) {
       // Any state not listed, including a missing header, maps to 0.
-      if (((CharsetHolder)this).CompareNames(value, "broken") == 0) return 4; else if (((CharsetHolder)this).CompareNames(value, "breaking") == 0) return 3; else if (((CharsetHolder)this).CompareNames(value, "expired") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "leased") == 0) return 1; else return 0;
+      if (CompareNames(value, "broken") == 0) return 4; else if (CompareNames(value, "breaking") == 0) return 3; else if (CompareNames(value, "expired") == 0) return 2; else if (CompareNames(value, "leased") == 0) return 1; else return 0;
     }
     private int ParsePublicAccess(string value) {
       // A missing or unknown access value maps to 0.
-      if (((CharsetHolder)this).CompareNames(value, "container") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "blob") == 0) return 1; else return 0;
+      if (CompareNames(value, "container") == 0) return 2; else if (CompareNames(value, "blob") == 0) return 1; else return 0;
     }
     private void WriteIncrementOperation(int operation, TextBuffer2 output) {
       switch (operation) {

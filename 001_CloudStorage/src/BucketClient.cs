@@ -43,7 +43,7 @@ namespace CloudStorage {
         private void CacheBucketId(string path, string id) {
             // Empty paths and a bare "/" are never cached, since both normalize to nothing and
             // would collide under one key.
-            if (((CharsetHolder)this).GetLength(path) == 0 || ((CharsetHolder)this).CompareNames("/", path) == 0) return;
+            if (GetLength(path) == 0 || CompareNames("/", path) == 0) return;
 
             //let's save all item ids
             path = this.NormalizePath(path);
@@ -65,7 +65,7 @@ namespace CloudStorage {
         }
         
         private bool TryGetCachedId(string path, TextBuffer2 result) {
-            if (((CharsetHolder)this).GetLength(path) == 0 || ((CharsetHolder)this).CompareNames("/", path) == 0) return false;
+            if (GetLength(path) == 0 || CompareNames("/", path) == 0) return false;
             
             //let's find out if we have a cached id for this
             path = this.NormalizePath(path);
@@ -188,7 +188,7 @@ namespace CloudStorage {
                 // are read page by page.
                 do {
                     await pA(bucket.GetText());
-                } while (((CharsetHolder)this).GetLength(o()) > 0);
+                } while (GetLength(o()) > 0);
             }
             finally {
                 // The prefix, delimiter and continuation state are reset even after a failure so
@@ -242,12 +242,12 @@ namespace CloudStorage {
             if (item.Length() == 0) {
                 do {
                     await pI(bucket.GetText());
-                } while (((CharsetHolder)this).GetLength(ph()) > 0);
+                } while (GetLength(ph()) > 0);
 
                 // Entries are walked from last to first.
                 for (int i = K().Count - 1; i >= 0; i--) {
                     entry = (UploadEvents) K()[i];
-                    if (((CharsetHolder)this).CompareNames("start", entry.D()) == 0) {
+                    if (CompareNames("start", entry.D()) == 0) {
                         await pq(entry.l());
                     }
                     else {

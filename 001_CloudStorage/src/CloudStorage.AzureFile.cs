@@ -96,7 +96,7 @@ namespace CloudStorage
                 {
                     await this.ListSharesAsync();
                 }
-                while (((CharsetHolder)this).GetLength(this.GetNextMarker()) > 0);
+                while (GetLength(this.GetNextMarker()) > 0);
             }
             else
             {
@@ -105,7 +105,7 @@ namespace CloudStorage
                 {
                     await this.ListDirectoryAsync(fileName.GetText());
                 }
-                while (((CharsetHolder)this).GetLength(this.GetMarker()) > 0);
+                while (GetLength(this.GetMarker()) > 0);
             }
         }
 

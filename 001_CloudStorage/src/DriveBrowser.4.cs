@@ -95,7 +95,7 @@ namespace CloudStorage {
             if (headerBuffer.Length() > 0 && !headerBuffer.EndsWith("\r\n"))
                headerBuffer.Append("\r\n");
             // The If-Match header is added only when the item carries a non-empty value for it.
-            if (((CharsetHolder)this).GetLength(Item.K()) > 0)
+            if (GetLength(Item.K()) > 0)
                 headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.K() });
             H("", Item.g(), Item.pd(), responseBuffer);
             Ij();
@@ -117,7 +117,7 @@ namespace CloudStorage {
                 await dud.LE();
                 
             }
-            else if (((CharsetHolder)this).GetLength(Item.pq()) > 0) {
+            else if (GetLength(Item.pq()) > 0) {
                 pathBuffer.Set("/drive/root:");
                 pathBuffer.Append(Item.pq());
                 await dud.W("parentReference");

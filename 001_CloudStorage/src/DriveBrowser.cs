@@ -529,9 +529,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private int ParseRiskLevel(string value)
   {
-      if (((CharsetHolder)this).CompareNames(value, "normal") == 0) return 0;
-      else if (((CharsetHolder)this).CompareNames(value, "nearing") == 0) return 1;
-      else if (((CharsetHolder)this).CompareNames(value, "critical") == 0) return 2;
+      if (CompareNames(value, "normal") == 0) return 0;
+      else if (CompareNames(value, "nearing") == 0) return 1;
+      else if (CompareNames(value, "critical") == 0) return 2;
       else return 3;
   }
   
@@ -540,8 +540,8 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   private int ParseAccountType(string value)
   {
-      if (((CharsetHolder)this).CompareNames(value, "personal") == 0) return 0;
-      else if (((CharsetHolder)this).CompareNames(value, "business") == 0) return 1;
+      if (CompareNames(value, "personal") == 0) return 0;
+      else if (CompareNames(value, "business") == 0) return 1;
       else return 2;
   }
   
@@ -555,8 +555,8 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       for (int count = GetResourceCount(), index = 0; index < count; index++)
       {
           ItemSink resource = GetResourceAt(index);
-          if (hasId && ((CharsetHolder)this).CompareNames(id, resource.GetIssuer()) == 0) return resource;
-          if (((CharsetHolder)this).CompareNames(name, resource.GetCertificate()) == 0) return resource;
+          if (hasId && CompareNames(id, resource.GetIssuer()) == 0) return resource;
+          if (CompareNames(name, resource.GetCertificate()) == 0) return resource;
       }
       return null;
   }

@@ -243,7 +243,7 @@ namespace CloudStorage {
             QueryParam param;
             while (!(index < 0)) {
                 param = (QueryParam)icp[index];
-                if (((CharsetHolder)this).CompareNames(param.x(), "q") == 0) {
+                if (CompareNames(param.x(), "q") == 0) {
                     if (query.Length() > 0) {
                         query.Append(" and ");
                     }
@@ -262,7 +262,7 @@ namespace CloudStorage {
             int extraIndex = 0;
             while (extraIndex < queryParameters.Count) {
                 QueryParam extra = (QueryParam)queryParameters[extraIndex];
-                bool isQuery = ((CharsetHolder)this).CompareNames(extra.x(), "q") == 0;
+                bool isQuery = CompareNames(extra.x(), "q") == 0;
                 if (isQuery && !(queryIndex < 0)) {
                     if (this.GetLength(extra.I()) > 0) {
                         QueryParam existing = (QueryParam)icp[queryIndex];

@@ -95,7 +95,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   private async System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo link) {
     if (await t(path, "/.tag") == false)
       throw new ApiException(600, "Cannot parse shared link.");
-    link.SetChunkIndex(((CharsetHolder)this).CompareNames("file", I()) == 0 ? 0 : 1);
+    link.SetChunkIndex(CompareNames("file", I()) == 0 ? 0 : 1);
 
     if (await t(path, "/link_permissions/can_revoke") != false)
       link.SetIsLast(v());

@@ -99,7 +99,7 @@ namespace CloudStorage {
 		private string GetText() { return I(); }
 		private long GetLong() { return Z(); }
 		private int ChildCount() { return C(); }
-		private int Compare(string a, string b) { return ((CharsetHolder)this).CompareNames(a, b); }
+		private int Compare(string a, string b) { return CompareNames(a, b); }
 		private int LengthOf(string value) { return GetLength(value); }
 		private Task<bool> HasPathAsync(string path) { return l(path); }
 		private Task<bool> SelectPathAsync(string path) { return l(path); }

@@ -304,7 +304,7 @@ namespace CloudStorage {
 	ThrowIfEmpty(sourcePath,"FromFilePath must be specified when calling this method.", true);
 	ThrowIfEmpty(destPath, "ToFilePath must be specified when calling this method.", true);
 	source = new TextBuffer2();
-	source.Set(((CharsetHolder)this).GetLength(containerPath) > 0 ? containerPath : shareName.GetText());
+	source.Set(GetLength(containerPath) > 0 ? containerPath : shareName.GetText());
 	source.Trim();
 	dest = new TextBuffer2();
 	BuildUrl(source.GetText(), destPath, dest);
@@ -436,7 +436,7 @@ namespace CloudStorage {
 	CheckNotEmpty(accountName.GetText(), "The Account property must be set before calling this method.");
 	CheckNotEmpty(accessKey.GetText(), "The AccessKey property must be set before calling this method.");
 	h = FindHeaderIndex(queryParams, "si");
-	if (h < 0 || ((CharsetHolder)this).GetLength(((QueryParam)queryParams[h]).I()) == 0) {
+	if (h < 0 || GetLength(((QueryParam)queryParams[h]).I()) == 0) {
 		CheckNotEmpty(permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 		CheckNotEmpty(expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 	}
@@ -614,7 +614,7 @@ namespace CloudStorage {
 	CheckShare();
 	if (type < 0 || type > 2) throw new ApiException(202, "ResourceType must be 0, 1, or 2.");
 	// File (0) and directory (1) need a path. Share (2) ignores it and targets the share root.
-	if (type < 2 && (((object)tag == null || ((CharsetHolder)this).GetLength(tag) == 0))) {
+	if (type < 2 && (((object)tag == null || GetLength(tag) == 0))) {
 		query = new TextBuffer2();
 		query.Format("Path must be specified when calling this method with a ResourceType of %d.", type);
 		throw new ApiException(604, query.GetText());
@@ -759,7 +759,7 @@ namespace CloudStorage {
 	for (int i = 1; !(i > count); i++) {
 		H("/EnumerationResults/Entries", i);
 		// Any entry kind other than "File" is treated as a directory (1).
-		type = ((CharsetHolder)this).CompareNames("File", q()) == 0 ? 0 : 1;
+		type = CompareNames("File", q()) == 0 ? 0 : 1;
 		path.Set(directory);
 		path.Append('/');
 		U("/EnumerationResults/Entries", i, "/Name");
@@ -916,7 +916,7 @@ namespace CloudStorage {
  /// "&amp;" depending on whether the URL already has a query.
  /// </summary>
  private void AppendSharedAccessSignature(TextBuffer2 url)  {
-	if (((CharsetHolder)this).GetLength(GetSharedAccessSignature()) > 0) {
+	if (GetLength(GetSharedAccessSignature()) > 0) {
 		TextBuffer2 copy = new TextBuffer2();
 		copy.Set(GetSharedAccessSignature());
 		int pos = copy.IndexOf('?');

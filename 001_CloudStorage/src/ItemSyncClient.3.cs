@@ -50,11 +50,11 @@ namespace CloudStorage {
 			if (method == null) throw new ApiException(202, "Invalid HTTP Method.");
 			// Only these six methods are accepted as given. Each comparison must return zero for a
 			// match, and any other non-empty name falls through to the error.
-			if (((CharsetHolder)this).CompareNames(method, "GET") == 0 || ((CharsetHolder)this).CompareNames(method, "POST") == 0 || ((CharsetHolder)this).CompareNames(method, "HEAD") == 0 || ((CharsetHolder)this).CompareNames(method, "PUT") == 0 || ((CharsetHolder)this).CompareNames(method, "DELETE") == 0 || ((CharsetHolder)this).CompareNames(method, "PATCH") == 0)
+			if (CompareNames(method, "GET") == 0 || CompareNames(method, "POST") == 0 || CompareNames(method, "HEAD") == 0 || CompareNames(method, "PUT") == 0 || CompareNames(method, "DELETE") == 0 || CompareNames(method, "PATCH") == 0)
 			{
 				customMethod.Set(method);
 			}
-			else if (((CharsetHolder)this).CompareNames(method, "") == 0)
+			else if (CompareNames(method, "") == 0)
 			{
 				customMethod.Set("GET");
 			}

@@ -14,7 +14,7 @@ await i("name", folderName);
 await this.dud.W("parent");
 await this.dud.Lq();
 // An empty parent ID falls back to "d:0".
-await i("id", StripResourcePrefix(((CharsetHolder)this).GetLength(parentId) > 0 ? parentId : "d:0"));
+await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.dud.LE();
 await this.dud.LE();
 await this.T("https://api.box.com/2.0/folders", 2, this.dud.r());
@@ -34,7 +34,7 @@ await this.dud.Lq();
 await this.f("name", name, 2);
 await this.dud.W("parent");
 await this.dud.Lq();
-await i("id", StripResourcePrefix(((CharsetHolder)this).GetLength(parentId) > 0 ? parentId : "d:0"));
+await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.dud.LE();
 // Only files send a version; for folders the value is empty.
 await this.f("version", hasFile ? this.dct.GetText() : "", 2);
@@ -47,7 +47,7 @@ return result;
 private async Task<string> CreateSharedLinkAsync(string resourceId)
 {
 this.ValidateParameter("ResourceId", resourceId, true, true, true);
-await SetFolderAsync(((CharsetHolder)this).GetLength(resourceId) > 0 ? resourceId : "d:0", false);
+await SetFolderAsync(GetLength(resourceId) > 0 ? resourceId : "d:0", false);
 v("/json/shared_link/url");
 return ((ClientBase)this).I();
 }
@@ -56,7 +56,7 @@ private async Task RemoveMetadataAsync(string resourceId, string scope, string t
 {
 this.ValidateParameter("ResourceId", resourceId, true, true, false);
 // An empty scope defaults to "global" and an empty template to "properties".
-await MetadataUpdateAsync(resourceId, ((CharsetHolder)this).GetLength(scope) > 0 ? scope : "global", ((CharsetHolder)this).GetLength(template) > 0 ? template : "properties", false);
+await MetadataUpdateAsync(resourceId, GetLength(scope) > 0 ? scope : "global", GetLength(template) > 0 ? template : "properties", false);
 }
 
 private async Task<string> GetExpiringEmbedLinkAsync(string fileId)
@@ -77,7 +77,7 @@ this.ValidateParameter("ResourceId", resourceId, true, true, false);
 TextBuffer2 query = new TextBuffer2();
 AppendResourcePath("/metadata", resourceId, query);
 // Uses the same scope and template defaults as RemoveMetadataAsync.
-query.AppendFormat("/%s/%s", ((CharsetHolder)this).GetLength(scope) > 0 ? scope : "global", ((CharsetHolder)this).GetLength(template) > 0 ? template : "properties");
+query.AppendFormat("/%s/%s", GetLength(scope) > 0 ? scope : "global", GetLength(template) > 0 ? template : "properties");
 await this.T(query.GetText(), 6, "");
 }
 
@@ -98,7 +98,7 @@ try
 // With the trash option set, the delete targets the item's /trash path.
 if (options.bE()) {query.Append("/trash");}
 // If-Match is sent only when the options hold a non-empty value for it.
-if (((CharsetHolder)this).GetLength(options.v()) > 0) {headers.Format("If-Match: %s\r\n", options.v());}
+if (GetLength(options.v()) > 0) {headers.Format("If-Match: %s\r\n", options.v());}
 if (IsFolderId(folderId)) {jR("recursive", "true");}
 base.SetOtherHeaders(headers.GetText());
 await this.T(query.GetText(), 6, "");
@@ -110,7 +110,7 @@ finally {
 
 internal async Task DownloadFileAsync(string fileId)
 {
-if (((CharsetHolder)this).GetLength(fileId) == 0) throw new ApiException(604, "FileId must be specified when calling this method.");
+if (GetLength(fileId) == 0) throw new ApiException(604, "FileId must be specified when calling this method.");
 // Folders are rejected before any request is built.
 if (!IsFileId(fileId)) throw new ApiException(607, "The specified resource is a folder and cannot be downloaded.");
 TextBuffer2 path = new TextBuffer2();
@@ -162,7 +162,7 @@ private async Task ReloadResourceAsync(string fileId)
 {
 this.ValidateParameter("ResourceId", fileId, true, true, true);
 FileRequestOptions item = new FileRequestOptions();
-await RefreshFolder(((CharsetHolder)this).GetLength(fileId) > 0 ? fileId : "d:0", item);
+await RefreshFolder(GetLength(fileId) > 0 ? fileId : "d:0", item);
 // Cleared first so the list holds only the freshly loaded item.
 dcd.Clear();
 dcd.Add(item);

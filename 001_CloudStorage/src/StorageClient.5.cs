@@ -216,7 +216,7 @@ namespace CloudStorage {
         Q(Request.GetText(), "/type");
         // Entries of type "web_link" are skipped; all others are read, kept in dcd and reported
         // through an event.
-        if (((CharsetHolder)this).CompareNames("web_link", ((ClientBase)this).I()) != 0) {
+        if (CompareNames("web_link", ((ClientBase)this).I()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
           await ParseResourceAsync(Request.GetText(), Entry);

@@ -140,7 +140,7 @@ namespace CloudStorage {
 			}
 			if (await this.t(prefix, "/item_status"))
 			{
-				item.pU(((CharsetHolder)this).CompareNames("active", base.I()) != 0);
+				item.pU(CompareNames("active", base.I()) != 0);
 			}
 			if (await this.t(prefix, "/trashed_at") && !this.pJ())
 			{

@@ -55,8 +55,8 @@ namespace CloudStorage {
 		private void q(string value) { V.Set(value); }
 		private int StringLength(string value) { return GetLength(value); }
 		private int TextLength(string value) { return GetLength(value); }
-		private int CompareText(string a, string b) { return ((CharsetHolder)this).CompareNames(a, b); }
-		private int CompareValues(string a, string b) { return ((CharsetHolder)this).CompareNames(a, b); }
+		private int CompareText(string a, string b) { return CompareNames(a, b); }
+		private int CompareValues(string a, string b) { return CompareNames(a, b); }
 		private void RequireValue(string value, string message) { CheckNotEmpty(value, message); }
 		private void CheckValidResourceId(string parameterName, string value, bool allowFile, bool allowFolder, bool allowEmpty) { ValidateParameter(parameterName, value, allowFile, allowFolder, allowEmpty); }
 		private void BuildUrl(string suffix, string resourceId, TextBuffer2 target) { AppendResourcePath(suffix, resourceId, target); }

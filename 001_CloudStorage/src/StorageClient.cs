@@ -251,7 +251,7 @@ namespace CloudStorage
             for (int i = 0; i < webhookList.Count; i++)
             {
                 FileRequestOptions webhook = (FileRequestOptions)webhookList[i];
-                if (((CharsetHolder)this).CompareNames(id, webhook.I()) == 0)
+                if (CompareNames(id, webhook.I()) == 0)
                     return webhook;
             }
 
@@ -263,29 +263,29 @@ namespace CloudStorage
         /// </summary>
         private int GetAdminRole(string value)
         {
-            if (((CharsetHolder)this).CompareNames(value, "admin") == 0)
+            if (CompareNames(value, "admin") == 0)
                 return 2;
-            if (((CharsetHolder)this).CompareNames(value, "coadmin") == 0)
+            if (CompareNames(value, "coadmin") == 0)
                 return 1;
             return 0;
         }
 
         private int GetDeleteRestriction(string value)
         {
-            if (((CharsetHolder)this).CompareNames(value, "cannot_delete_edit_upload") == 0)
+            if (CompareNames(value, "cannot_delete_edit_upload") == 0)
                 return 3;
-            if (((CharsetHolder)this).CompareNames(value, "cannot_delete_edit") == 0)
+            if (CompareNames(value, "cannot_delete_edit") == 0)
                 return 2;
-            if (((CharsetHolder)this).CompareNames(value, "inactive") == 0)
+            if (CompareNames(value, "inactive") == 0)
                 return 1;
             return 0;
         }
 
         private int GetCollaborationRole(string value)
         {
-            if (((CharsetHolder)this).CompareNames(value, "collaborators") == 0)
+            if (CompareNames(value, "collaborators") == 0)
                 return 2;
-            if (((CharsetHolder)this).CompareNames(value, "company") == 0)
+            if (CompareNames(value, "company") == 0)
                 return 1;
             return 0;
         }
@@ -353,11 +353,11 @@ namespace CloudStorage
 
         private int GetSyncState(string value)
         {
-            if (((CharsetHolder)this).CompareNames(value, "partially_synced") == 0)
+            if (CompareNames(value, "partially_synced") == 0)
                 return 3;
-            if (((CharsetHolder)this).CompareNames(value, "not_synced") == 0)
+            if (CompareNames(value, "not_synced") == 0)
                 return 2;
-            if (((CharsetHolder)this).CompareNames(value, "synced") == 0)
+            if (CompareNames(value, "synced") == 0)
                 return 1;
             return 0;
         }

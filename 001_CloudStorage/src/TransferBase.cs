@@ -320,13 +320,13 @@ namespace CloudStorage {
     }
 
     protected internal int ParseHttpMethod(string method, int defaultAction) {
-      if (((CharsetHolder)this).CompareNames("GET", method) == 0) return 1;
-      else if (((CharsetHolder)this).CompareNames("POST", method) == 0) return 2;
-      else if (((CharsetHolder)this).CompareNames("HEAD", method) == 0) return 3;
-      else if (((CharsetHolder)this).CompareNames("PUT", method) == 0) return 5;
-      else if (((CharsetHolder)this).CompareNames("DELETE", method) == 0) return 6;
-      else if (((CharsetHolder)this).CompareNames("PATCH", method) == 0) return 7;
-      else if (((CharsetHolder)this).CompareNames("MOVE", method) == 0) return 8;
+      if (CompareNames("GET", method) == 0) return 1;
+      else if (CompareNames("POST", method) == 0) return 2;
+      else if (CompareNames("HEAD", method) == 0) return 3;
+      else if (CompareNames("PUT", method) == 0) return 5;
+      else if (CompareNames("DELETE", method) == 0) return 6;
+      else if (CompareNames("PATCH", method) == 0) return 7;
+      else if (CompareNames("MOVE", method) == 0) return 8;
       else return defaultAction;
     }
 

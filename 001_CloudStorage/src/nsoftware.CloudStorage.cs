@@ -452,7 +452,7 @@ namespace CloudStorage {
             if (this.GetLength(key) == 0) return null; else {
                 for (int index = 0; index < previewEntries.Count; index++) {
                     UploadPlan entry = (UploadPlan)previewEntries[index];
-                    if (!(((CharsetHolder)this).CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || ((CharsetHolder)this).CompareNames(key, entry.b()) == 0) return entry;
+                    if (!(CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
                 }
                 return null;
             }
@@ -471,12 +471,12 @@ namespace CloudStorage {
         private int ParseAccountType(string value) {
             // "basic" gives 0 and "pro" gives 1. Any other string gives 2, so an unknown type
             // reads as 2 rather than failing.
-            if (((CharsetHolder)this).CompareNames(value, "basic") == 0) return 0; else if (((CharsetHolder)this).CompareNames(value, "pro") == 0) return 1; else return 2;
+            if (CompareNames(value, "basic") == 0) return 0; else if (CompareNames(value, "pro") == 0) return 1; else return 2;
         }
         private int ParseVisibility(string value) {
             // Any string not listed, "shared_folder_only" included, parses to 4. FormatVisibility
             // writes 4 back as "shared_folder_only".
-            if (((CharsetHolder)this).CompareNames(value, "public") == 0) return 0; else if (((CharsetHolder)this).CompareNames(value, "team_only") == 0) return 1; else if (((CharsetHolder)this).CompareNames(value, "password") == 0) return 2; else if (((CharsetHolder)this).CompareNames(value, "team_and_password") == 0) return 3; else return 4;
+            if (CompareNames(value, "public") == 0) return 0; else if (CompareNames(value, "team_only") == 0) return 1; else if (CompareNames(value, "password") == 0) return 2; else if (CompareNames(value, "team_and_password") == 0) return 3; else return 4;
         }
         private void FormatVisibility(int value, TextBuffer2 output) {
             switch (value) {
