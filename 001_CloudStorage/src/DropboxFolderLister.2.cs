@@ -14,7 +14,7 @@ namespace CloudStorage
 			await i("path", request.GetText());
 			await f("parent_rev", updateRevision.GetText(), 2);
 			await dud.LE();
-			await T(dwf ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
+			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
 		}
 
 		private async Task DownloadResourceAsync(string path)
@@ -26,7 +26,7 @@ namespace CloudStorage
 			// An attempts value of 1 marks the item as a folder, which is sent to download_zip and
 			// never takes the export or thumbnail options.
 			bool isFolder = options.GetAttempts() == 1;
-			if (isFolder && !dvs)
+			if (isFolder && !allowFolderDownloads)
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
 			base.K();
@@ -122,7 +122,7 @@ namespace CloudStorage
 			base.K();
 			await dud.Lq();
 			await i("path", request.GetText());
-			await base.R("recursive", dwg);
+			await base.R("recursive", recurseSubfolders);
 			await base.R("include_deleted", N);
 			await base.R("include_mounted_folders", A);
 			if (O > 0)

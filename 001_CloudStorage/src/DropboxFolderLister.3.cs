@@ -22,7 +22,7 @@ namespace CloudStorage
             await i("to_path", toPath);
             await R("autorename", dwh);
             // Both the flag name and the endpoint below depend on allowShared.
-            await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? dvr : dvt);
+            await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
             await dud.LE();
             await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, dud.r());
         }
@@ -57,8 +57,8 @@ namespace CloudStorage
                 await i("mode", cursor);
             };
             await R("autorename", dwh);
-            await f("client_modified", f(dwr.GetText(), d.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
-            await R("mute", dwd);
+            await f("client_modified", f(clientModifiedTime.GetText(), d.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await R("mute", muteFileUploads);
             await dud.LE();
             // Closes the commit object opened above, so the condition must match the earlier one.
             if (sinceTicks > 0 && AutoCloseFlag) {

@@ -52,7 +52,7 @@ namespace CloudStorage
                         else
                         {
                             await i("path", path);
-                            await ((ClientBase)this).R("recursive", dwg);
+                            await ((ClientBase)this).R("recursive", recurseSubfolders);
                             await ((ClientBase)this).R("include_deleted", N);
                             await ((ClientBase)this).R("include_mounted_folders", A);
                             // A limit of zero or less leaves the page size to the service.

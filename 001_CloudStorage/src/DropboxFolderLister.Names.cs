@@ -9,18 +9,18 @@ namespace CloudStorage {
 		bool ISharedLinkOwner.IsTransferring() { return IsTransferring(); }
 
 		// Settings (CommandRequest names in SendRequestBodyAsyncState).
-		private bool isFirstPage;        // AllowCopySharedFolders
-		private bool hasMore;            // AllowFolderDownloads
-		private bool isCancelled;        // AllowOwnershipTransfers
-		private TextBuffer2 accountId = new TextBuffer2();      // ClientModifiedTime
-		private TextBuffer2 sharedLinkUrl = new TextBuffer2();  // CreateLinkExpiration
-		private TextBuffer2 lastCursor = new TextBuffer2();     // CreateLinkPassword
+		private bool allowCopySharedFolders;
+		private bool allowFolderDownloads;
+		private bool allowOwnershipTransfers;
+		private TextBuffer2 clientModifiedTime = new TextBuffer2();
+		private TextBuffer2 createLinkExpiration = new TextBuffer2();
+		private TextBuffer2 createLinkPassword = new TextBuffer2();
 		private TextBuffer2 dateFormat = new TextBuffer2();     // DateFormat
 		private bool isSecure;           // IncludeDeleted
-		private bool useDefaultHeaders;  // IncludeMounted
-		private bool isPreviewOnly;      // MuteFileUploads
-		private bool isHighQuality;      // PermanentlyDelete
-		private bool isVerbose;          // RecurseSubfolders
+		private bool includeMounted;
+		private bool muteFileUploads;
+		private bool permanentlyDelete;
+		private bool recurseSubfolders;
 		private bool filenameOnly;
 		private TextBuffer2 fileCategories = new TextBuffer2();
 		private TextBuffer2 fileExtensions = new TextBuffer2();
@@ -40,15 +40,8 @@ namespace CloudStorage {
 		private TextBuffer2 fileName { get { return dateFormat; } }
 		private new TextBuffer2 d { get { return dateFormat; } }
 		private UploadState requestContext { get { return requestOptions; } }
-		private bool dvr { get { return isFirstPage; } }
-		private bool dvs { get { return hasMore; } }
-		private bool dvt { get { return isCancelled; } }
-		private TextBuffer2 dwr { get { return accountId; } }
 		private new bool N { get { return isSecure; } }
-		private new bool A { get { return useDefaultHeaders; } }
-		private bool dwd { get { return isPreviewOnly; } }
-		private bool dwf { get { return isHighQuality; } }
-		private bool dwg { get { return isVerbose; } }
+		private new bool A { get { return includeMounted; } }
 		private bool dwh { get { return includeDeleted; } }
 		private bool autoRename { get { return includeDeleted; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }

@@ -235,10 +235,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.isFirstPage ? "True" : "False";
+            value = this.owner.allowCopySharedFolders ? "True" : "False";
             return true;
           }
-          this.owner.isFirstPage = this.request.T();
+          this.owner.allowCopySharedFolders = this.request.T();
           value = "";
           return true;
         }
@@ -246,10 +246,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.hasMore ? "True" : "False";
+            value = this.owner.allowFolderDownloads ? "True" : "False";
             return true;
           }
-          this.owner.hasMore = this.request.T();
+          this.owner.allowFolderDownloads = this.request.T();
           value = "";
           return true;
         }
@@ -257,10 +257,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.isCancelled ? "True" : "False";
+            value = this.owner.allowOwnershipTransfers ? "True" : "False";
             return true;
           }
-          this.owner.isCancelled = this.request.T();
+          this.owner.allowOwnershipTransfers = this.request.T();
           value = "";
           return true;
         }
@@ -268,10 +268,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.accountId.GetText();
+            value = this.owner.clientModifiedTime.GetText();
             return true;
           }
-          this.owner.accountId.Set(this.request.U());
+          this.owner.clientModifiedTime.Set(this.request.U());
           value = "";
           return true;
         }
@@ -279,11 +279,11 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.sharedLinkUrl.GetText();
+            value = this.owner.createLinkExpiration.GetText();
             return true;
           }
           // CreateShareLink later sends this buffer as the expires field.
-          this.owner.sharedLinkUrl.Set(this.request.U());
+          this.owner.createLinkExpiration.Set(this.request.U());
           value = "";
           return true;
         }
@@ -291,12 +291,12 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.lastCursor.GetText();
+            value = this.owner.createLinkPassword.GetText();
             return true;
           }
           // CreateShareLink sends this buffer as link_password, but only when createLinkVisibility
           // is 2.
-          this.owner.lastCursor.Set(this.request.U());
+          this.owner.createLinkPassword.Set(this.request.U());
           value = "";
           return true;
         }
@@ -350,10 +350,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.useDefaultHeaders ? "True" : "False";
+            value = this.owner.includeMounted ? "True" : "False";
             return true;
           }
-          this.owner.useDefaultHeaders = this.request.T();
+          this.owner.includeMounted = this.request.T();
           value = "";
           return true;
         }
@@ -405,10 +405,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.isPreviewOnly ? "True" : "False";
+            value = this.owner.muteFileUploads ? "True" : "False";
             return true;
           }
-          this.owner.isPreviewOnly = this.request.T();
+          this.owner.muteFileUploads = this.request.T();
           value = "";
           return true;
         }
@@ -416,10 +416,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.isHighQuality ? "True" : "False";
+            value = this.owner.permanentlyDelete ? "True" : "False";
             return true;
           }
-          this.owner.isHighQuality = this.request.T();
+          this.owner.permanentlyDelete = this.request.T();
           value = "";
           return true;
         }
@@ -427,10 +427,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.isVerbose ? "True" : "False";
+            value = this.owner.recurseSubfolders ? "True" : "False";
             return true;
           }
-          this.owner.isVerbose = this.request.T();
+          this.owner.recurseSubfolders = this.request.T();
           value = "";
           return true;
         }
@@ -809,7 +809,7 @@ namespace CloudStorage {
             this.owner.ValidatePath("Resource", this.resourcePath, true, true, true, false, false, this.linkRequest);
             // Visibility 2 needs a password. The check runs right after path validation and before
             // any body step, so error 202 leaves nothing sent.
-            if ((this.owner.createLinkVisibility == 2) && (this.owner.lastCursor.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
+            if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
             ((ClientBase)this.owner).K();
             return this.owner.dud.Lq();
           case 1:
@@ -826,10 +826,10 @@ namespace CloudStorage {
           case 5:
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.
-            this.linkRequest.Set((this.owner.createLinkVisibility == 2) ? this.owner.lastCursor.GetText() : "");
+            this.linkRequest.Set((this.owner.createLinkVisibility == 2) ? this.owner.createLinkPassword.GetText() : "");
             return this.owner.f("link_password", this.linkRequest.GetText(), 2);
           case 6:
-            return this.owner.f("expires", this.owner.sharedLinkUrl.GetText(), 2);
+            return this.owner.f("expires", this.owner.createLinkExpiration.GetText(), 2);
           case 7:
             return this.owner.dud.LE();
           case 8:
