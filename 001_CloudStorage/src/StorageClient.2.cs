@@ -152,11 +152,11 @@ namespace CloudStorage {
             this.session.createLinkAccess = 0;
             // This is read and written as CreateLinkAllowDownloads, so shared links allow
             // downloads by default.
-            this.session.isInitialized = true;
+            this.session.createLinkAllowDownloads = true;
             this.session.downloadType = 0;
             ((TransferBase)this.session).FragmentBufferSize = -1;
             // This is read and written as HashSimpleUploads, and it defaults to off.
-            this.session.isConnected = false;
+            this.session.hashSimpleUploads = false;
             this.session.isAuthorized = false;
             this.session.isRefreshing = false;
             // A value of -1 in these counts is the unset default, and the same value is restored
@@ -170,12 +170,12 @@ namespace CloudStorage {
             this.session.LX("application/json");
             this.session.iS(1);
             this.session.pageMetadata.U();
-            this.session.tempBuilder.Clear();
-            this.session.urlBuilder.Clear();
-            this.session.queryBuilder.Set("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
+            this.session.createLinkExpiration.Clear();
+            this.session.createLinkPassword.Clear();
+            this.session.defaultAccountFields.Set("address,created_at,enterprise,id,login,max_upload_size,modified_at,my_tags,name,phone,role,space_amount,space_used,status,type");
             this.session.defaultResourceFields.Set("content_created_at,content_modified_at,created_at,created_by,description,etag,expires_at,file_version,id,item_status,modified_at,modified_by,name,owned_by,parent,purged_at,sha1,shared_link,size,sync_state,tags,trashed_at,type");
             this.session.metadataItems.Clear();
-            this.session.bodyBuilder.Clear();
+            this.session.metadataUpdateOrder.Clear();
             // The fields before this await are reset even if it fails. Everything after it,
             // including the token endpoint setup, runs only once it completes without error; on
             // failure GetResult throws and the task faults with those fields untouched.
@@ -384,30 +384,30 @@ namespace CloudStorage {
               }
             } else if(this.query.H("CreateLinkAllowDownloads")) {
               if(this.query.a()) {
-                result = this.session.isInitialized ? "True" : "False";
+                result = this.session.createLinkAllowDownloads ? "True" : "False";
               } else {
-                this.session.isInitialized = this.query.T();
+                this.session.createLinkAllowDownloads = this.query.T();
                 result = "";
               }
             } else if(this.query.H("CreateLinkExpiration")) {
               if(this.query.a()) {
-                result = this.session.tempBuilder.GetText();
+                result = this.session.createLinkExpiration.GetText();
               } else {
-                this.session.tempBuilder.Set(this.query.U());
+                this.session.createLinkExpiration.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("CreateLinkPassword")) {
               if(this.query.a()) {
-                result = this.session.urlBuilder.GetText();
+                result = this.session.createLinkPassword.GetText();
               } else {
-                this.session.urlBuilder.Set(this.query.U());
+                this.session.createLinkPassword.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("DefaultAccountFields")) {
               if(this.query.a()) {
-                result = this.session.queryBuilder.GetText();
+                result = this.session.defaultAccountFields.GetText();
               } else {
-                this.session.queryBuilder.Set(this.query.U());
+                this.session.defaultAccountFields.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("DefaultResourceFields")) {
@@ -419,9 +419,9 @@ namespace CloudStorage {
               }
             } else if(this.query.H("HashSimpleUploads")) {
               if(this.query.a()) {
-                result = this.session.isConnected ? "True" : "False";
+                result = this.session.hashSimpleUploads ? "True" : "False";
               } else {
-                this.session.isConnected = this.query.T();
+                this.session.hashSimpleUploads = this.query.T();
                 result = "";
               }
             } else if(this.query.H("MaxResults")) {
@@ -440,9 +440,9 @@ namespace CloudStorage {
               }
             } else if(this.query.H("MetadataUpdateOrder")) {
               if(this.query.a()) {
-                result = this.session.bodyBuilder.GetText();
+                result = this.session.metadataUpdateOrder.GetText();
               } else {
-                this.session.bodyBuilder.Set(this.query.U());
+                this.session.metadataUpdateOrder.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ResourceClientCreatedTime") && this.query.a()) {

@@ -152,7 +152,7 @@ if (dck == 1) {
 private async Task GetCurrentUserAsync()
 {
 dcy = true;
-jR("fields", dcj.GetText());
+jR("fields", defaultAccountFields.GetText());
 await this.T("https://api.box.com/2.0/users/me", 1, "");
 dca.U();
 await LoadUserInfo(dca);

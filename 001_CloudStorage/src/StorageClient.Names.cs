@@ -23,12 +23,11 @@ namespace CloudStorage {
 		private ObjectList2 dcc { get { return folderItems; } }
 		private ObjectList2 icp { get { return AdditionalHeaders; } }
 		private TransferState dca { get { return pageMetadata; } }
-		private TextBuffer2 dcj { get { return queryBuilder; } }
 		private TextBuffer2 dct { get { return sessionTimestamp; } }
 		private TextBuffer2 dcq { get { return linkBuilder; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
-		private TextBuffer2 itemIds { get { return bodyBuilder; } }
+		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }
 		private TextBuffer2 ics { get { return tempBuilder2; } }
 		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
 		private new TextBuffer2 y { get { return scratchBuilder; } }
@@ -40,10 +39,10 @@ namespace CloudStorage {
 		private int dcl { get { return maxResults; } }
 		private int dcm { get { return maxSearchResults; } }
 		private int sharedLinkAccess { get { return createLinkAccess; } }
-		private bool sharedLinkCanDownload { get { return isInitialized; } }
-		private TextBuffer2 sharedLinkPassword { get { return urlBuilder; } }
-		private TextBuffer2 sharedLinkUnsharedAt { get { return tempBuilder; } }
-		private bool computeContentMd5 { get { return isConnected; } }
+		private bool sharedLinkCanDownload { get { return createLinkAllowDownloads; } }
+		private TextBuffer2 sharedLinkPassword { get { return createLinkPassword; } }
+		private TextBuffer2 sharedLinkUnsharedAt { get { return createLinkExpiration; } }
+		private bool computeContentMd5 { get { return hashSimpleUploads; } }
 		/// <summary>The request goes without the client's query items (folderItems).</summary>
 		private bool dcy { get { return isRefreshing; } set { isRefreshing = value; } }
 		private bool dcz { get { return isRefreshing; } set { isRefreshing = value; } }

@@ -580,11 +580,11 @@ namespace CloudStorage
         ObjectList2 folderItems = new ObjectList2();
         ObjectList2 webhookList = new ObjectList2();
         TextBuffer2 userAgentBuilder = new TextBuffer2();
-        TextBuffer2 tempBuilder = new TextBuffer2();
-        TextBuffer2 urlBuilder = new TextBuffer2();
-        TextBuffer2 queryBuilder = new TextBuffer2();
+        TextBuffer2 createLinkExpiration = new TextBuffer2();
+        TextBuffer2 createLinkPassword = new TextBuffer2();
+        TextBuffer2 defaultAccountFields = new TextBuffer2();
         TextBuffer2 defaultResourceFields = new TextBuffer2();
-        TextBuffer2 bodyBuilder = new TextBuffer2();
+        TextBuffer2 metadataUpdateOrder = new TextBuffer2();
         ByteBuffer2 thumbnailBytes = new ByteBuffer2();
         TextBuffer2 fileName = new TextBuffer2();
         TextBuffer2 sessionEndpointsStatus = new TextBuffer2();
@@ -592,9 +592,9 @@ namespace CloudStorage
         TextBuffer2 description = new TextBuffer2();
 
         int createLinkAccess;
-        bool isInitialized;
+        bool createLinkAllowDownloads;
         int downloadType;
-        bool isConnected;
+        bool hashSimpleUploads;
         int maxResults;
         int maxSearchResults;
         int thumbnailFormat;
