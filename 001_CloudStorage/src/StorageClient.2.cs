@@ -41,14 +41,14 @@ namespace CloudStorage {
 
     /// <summary>
     /// The parameter list for the request is assembled here and then written after the base address
-    /// in the same buffer. When isRefreshing is true, folderItems are left out. That flag is set by
+    /// in the same buffer. When skipQueryParameters is true, folderItems are left out. That flag is set by
     /// the resumable-upload clear step and reset by Reset and by initialization.
     /// </summary>
     private void BuildRequestUrl(string aa, TextBuffer2 ab) {
       ab.Set(aa);
       ab.Trim();
       int i;
-      if(!isRefreshing) {
+      if(!skipQueryParameters) {
         // Copy all parameters
         for(i = 0; (i < this.folderItems.Count); i = (i + 1)) {
           QueryParam prm = ((QueryParam)(this.folderItems[i]));
@@ -158,7 +158,7 @@ namespace CloudStorage {
             // This is read and written as HashSimpleUploads, and it defaults to off.
             this.session.hashSimpleUploads = false;
             this.session.isAuthorized = false;
-            this.session.isRefreshing = false;
+            this.session.skipQueryParameters = false;
             // A value of -1 in these counts is the unset default, and the same value is restored
             // by the resumable-upload clear step for FragmentBufferSize.
             this.session.pendingCount = -1;
@@ -623,7 +623,7 @@ namespace CloudStorage {
             this.session.CheckNotEmpty(this.session.sessionEndpointsStatus.GetText(), "ResumeURL must be set before calling this method.");
             // This makes BuildRequestUrl leave out folderItems for this request. It stays true
             // until Reset or initialization, including when the send fails.
-            this.session.isRefreshing = true;
+            this.session.skipQueryParameters = true;
             awaiter = this.session.SendRequestAsync2(this.session.sessionEndpointsStatus.GetText(), 6, "", false).GetAwaiter();
             if(!awaiter.IsCompleted) {
               num = this.state = 0;
@@ -725,13 +725,13 @@ namespace CloudStorage {
     }
 
     /// <summary>
-    /// A disposed client keeps its flags. Otherwise clearing isRefreshing here makes the next
+    /// A disposed client keeps its flags. Otherwise clearing skipQueryParameters here makes the next
     /// request copy folderItems again.
     /// </summary>
     protected internal override void Reset() {
       if(!isDisposed) {
         this.isAuthorized = false;
-        this.isRefreshing = false;
+        this.skipQueryParameters = false;
         base.ResetRequestState();
       }
     }

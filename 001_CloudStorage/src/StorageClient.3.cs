@@ -65,7 +65,7 @@ this.ValidateParameter("FileId", fileId, true, false, false);
 TextBuffer2 query = new TextBuffer2();
 AppendResourcePath("", fileId, query);
 jR("fields", "expiring_embed_link");
-dcz = true;
+skipQueryParameters = true;
 await this.T(query.GetText(), 1, "");
 v("/json/expiring_embed_link/url");
 return W();
@@ -151,7 +151,7 @@ if (dck == 1) {
 
 private async Task GetCurrentUserAsync()
 {
-dcy = true;
+skipQueryParameters = true;
 jR("fields", defaultAccountFields.GetText());
 await this.T("https://api.box.com/2.0/users/me", 1, "");
 dca.U();

@@ -108,7 +108,7 @@ namespace CloudStorage {
       if (Mode != 3) {
         jR("fields", defaultResourceFields.GetText());
       }
-      dcy = true;
+      skipQueryParameters = true;
       await T(Request.GetText(), 1, "");
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.

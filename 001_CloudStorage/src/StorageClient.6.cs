@@ -173,7 +173,7 @@ namespace CloudStorage {
 	
 		protected async Task CompleteRequestAsync(string requestPath, string requestBody)
 		{
-			this.isRefreshing = true;
+			this.skipQueryParameters = true;
 			this.LX("application/json");
 			await this.T(requestPath, 2, requestBody);
 			this.ReadSessionInfo();
@@ -194,7 +194,7 @@ namespace CloudStorage {
 			TextBuffer2 page = new TextBuffer2();
 			do
 			{
-				this.isRefreshing = true;
+				this.skipQueryParameters = true;
 				// The first request carries no offset because page starts empty.
 				if (page.Length() > 0)
 				{

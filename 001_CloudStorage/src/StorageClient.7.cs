@@ -369,7 +369,7 @@ namespace CloudStorage
                             // upload URL built above.
                             UrlBuilder.Set(Owner.uploadSessionUrl.GetText());
                             UrlBuilder.Append("/commit");
-                            Owner.dcz = true;
+                            Owner.skipQueryParameters = true;
                             if (Suspend(Owner.SendCommandAsync(UrlBuilder.GetText(), 2, Owner.dud.r()), 25, ref state, ref step)) return false;
                             break;
                         case 25:

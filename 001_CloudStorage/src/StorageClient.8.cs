@@ -56,7 +56,7 @@ namespace CloudStorage
 				BodyBuilder.Format("If-Match: %s\r\n", new object[]{Request.GetEtag()});
 			try
 			{
-				transferActive = true;
+				skipQueryParameters = true;
 				SetOtherHeaders(BodyBuilder.GetText());
 				AddHeader("fields", fieldList.GetText());
 				await SendCommandAsync(HeaderBuilder.GetText(), 5, jsonWriter.ToJson());
@@ -111,7 +111,7 @@ namespace CloudStorage
 			linkSettings = new TextBuffer2();
 			BuildResourceUrl("", path, linkSettings);
 			AddHeader("fields", "shared_link");
-			transferActive = true;
+			skipQueryParameters = true;
 			await SendCommandAsync(linkSettings.GetText(), 5, jsonWriter.ToJson());
 		}
 		private async System.Threading.Tasks.Task MultipartUploadOperation(System.String remotePath, System.String fileName, System.String revision, TextBuffer2 Attributes, System.String Content)
@@ -183,7 +183,7 @@ namespace CloudStorage
 				contentTypeBuffer.Format("multipart/form-data; boundary=\"%s\"", new object[]{this.multipartForm.GetBoundary()});
 				SetContentType(contentTypeBuffer.GetText());
 				SetOtherHeaders(contentHeaders.GetText());
-				transferActive = true;
+				skipQueryParameters = true;
 				if (hasStream)
 				{
 					BeginNestedProgress(GetFileSize(tempFilePath.GetText()));
@@ -211,7 +211,7 @@ namespace CloudStorage
 			TextBuffer2 digestBuffer;
 			TextBuffer2 rangeHeaders;
 
-			transferActive = true;
+			skipQueryParameters = true;
 			digestBuffer = new TextBuffer2();
 			rangeHeaders = new TextBuffer2();
 			ComputeDigest(Chunk, "", false, true, digestBuffer);

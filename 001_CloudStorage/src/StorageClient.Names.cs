@@ -43,10 +43,6 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinkPassword { get { return createLinkPassword; } }
 		private TextBuffer2 sharedLinkUnsharedAt { get { return createLinkExpiration; } }
 		private bool computeContentMd5 { get { return hashSimpleUploads; } }
-		/// <summary>The request goes without the client's query items (folderItems).</summary>
-		private bool dcy { get { return isRefreshing; } set { isRefreshing = value; } }
-		private bool dcz { get { return isRefreshing; } set { isRefreshing = value; } }
-		private bool transferActive { get { return isRefreshing; } set { isRefreshing = value; } }
 		private bool iby { get { return AccumulatePages; } }
 		private JsonBodyWriter jsonWriter { get { return dud; } }
 		private JsonBodyReader jsonParser { get { return due; } }

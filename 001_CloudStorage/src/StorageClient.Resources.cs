@@ -91,7 +91,7 @@ namespace CloudStorage
         {
             RequireValue(sessionEndpointsStatus.ToText(), "ResumeURL must be set before calling this method.");
 
-            isRefreshing = true;
+            skipQueryParameters = true;
 
             await SendRequestAsync(sessionEndpointsStatus.ToText(), 1, "");
 

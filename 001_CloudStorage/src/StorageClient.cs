@@ -602,7 +602,8 @@ namespace CloudStorage
         ProgressReporter oauthContext;
         OAuthAuthorizer tokenManager;
         bool isAuthorized;
-        bool isRefreshing;
+        /// <summary>The request goes without the client's query items (folderItems).</summary>
+        bool skipQueryParameters;
         int pendingCount;
         bool isDisposed;
     }
