@@ -97,7 +97,7 @@ internal partial class OAuthClient: HttpRequestSender {
     timestamps[0] = MonotonicClock.v();
     lifetimes[0] = pC();
     #pragma warning disable CS0618 // Type or member is obsolete
-    iT(TextBuffer2.eQ("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
+    iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
     #pragma warning restore CS0618 // Type or member is obsolete
     // The record is saved before the in-memory copy is updated.
     await SaveTokenRecordAsync(fY(), token, S(), timestamps[0], lifetimes[0], true);

@@ -86,7 +86,7 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>printf-style formatting to a new string.</summary>
-		public static string eQ(string format, long first, long second) { return TextFormat.Printf(format, first, second); }
+		public static string Printf(string format, long first, long second) { return TextFormat.Printf(format, first, second); }
 
 		// ---- search and compare ----
 		public bool Contains(string text) { return sb.ToString().IndexOf(text, StringComparison.Ordinal) >= 0; }
