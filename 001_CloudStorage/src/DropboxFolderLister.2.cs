@@ -34,13 +34,13 @@ namespace CloudStorage
 			await i("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
 			// which is the get_thumbnail case below.
-			if (!isFolder && dvz == 1)
+			if (!isFolder && downloadType == 1)
 			{
 				FormatThumbnailFormat(y, request);
 				await i("format", request.GetText());
-				FormatThumbnailMode(dwp, request);
+				FormatThumbnailMode(thumbnailMode, request);
 				await i("mode", request.GetText());
-				FormatThumbnailSize(dwq, request);
+				FormatThumbnailSize(thumbnailSize, request);
 				await i("size", request.GetText());
 			}
 			await dud.LE();
@@ -55,25 +55,25 @@ namespace CloudStorage
 			// Only a non-folder item that needs export gets its extension handled here; the local
 			// path is extended only when one is set, icm is null and the path does not already end
 			// with ".kind".
-			if (exportRequired && icf.uz() > 0 && icm == null)
+			if (exportRequired && LocalFileStore.uz() > 0 && icm == null)
 			{
 				TextBuffer2 extension = new TextBuffer2();
 				TextBuffer2 localPath = new TextBuffer2();
 				extension.Set(".");
 				extension.Append(options.GetKind());
 				extension.ToLower();
-				localPath.Set(icf.Vy());
+				localPath.Set(LocalFileStore.Vy());
 				localPath.ToLower();
 				// For a kind of "docx" the check looks for ".docx", so a path already ending in
 				// ".docx" is left as it is.
 				if (!localPath.EndsWith(extension.GetText()))
 				{
-					icf.q(".");
-					icf.q(options.GetKind());
-					OnLocalFileSet(icf);
+					LocalFileStore.q(".");
+					LocalFileStore.q(options.GetKind());
+					OnLocalFileSet(LocalFileStore);
 				}
 			}
-			switch (dvz)
+			switch (downloadType)
 			{
 				case 0:
 					// Export results are requested with the second argument false, while plain
@@ -93,7 +93,7 @@ namespace CloudStorage
 		{
 			try
 			{
-				icq = true;
+				busy = true;
 				eh();
 				requestContext.J();
 				// dwv is set again before each call, so both requests run with it true.
@@ -108,7 +108,7 @@ namespace CloudStorage
 			{
 				// icq is cleared even when a request throws, so it is never left set after a
 				// failed load.
-				icq = false;
+				busy = false;
 			}
 		}
 

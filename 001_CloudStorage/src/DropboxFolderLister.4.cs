@@ -29,15 +29,15 @@ namespace CloudStorage
                         // cursor.
                         if (mode == 1)
                         {
-                            isContinuation = (dwj.Length() > 0);
-                            cursor.CopyFrom(dwj);
+                            isContinuation = (continueCursor.Length() > 0);
+                            cursor.CopyFrom(continueCursor);
                         }
                         else
                         {
-                            isContinuation = (dvv.Length() > 0);
+                            isContinuation = (pageCursor.Length() > 0);
 
                             if (isContinuation)
-                                cursor.CopyFrom(dvv);
+                                cursor.CopyFrom(pageCursor);
                             else
                                 cursor.CopyFrom(nextChangeMarker);
                         }
@@ -66,7 +66,7 @@ namespace CloudStorage
                 case 2:
                     {
                         // List Revisions
-                        int revisionMode = (dwb != 0) ? dwb : (IsId(path)) ? 2 : 1;
+                        int revisionMode = (listRevisionsMode != 0) ? listRevisionsMode : (IsId(path)) ? 2 : 1;
                         url.Set("https://api.dropboxapi.com/2/files/list_revisions");
                         FormatRevisionsMode(revisionMode, modeText);
                         await i("path", path);
@@ -80,11 +80,11 @@ namespace CloudStorage
                 case 3:
                     {
                         // Search (Continued)
-                        if (dwn.Length() > 0)
+                        if (searchCursor.Length() > 0)
                         {
                             isContinuation = true;
                             url.Set("https://api.dropboxapi.com/2/files/search/continue_v2");
-                            await i("cursor", dwn.GetText());
+                            await i("cursor", searchCursor.GetText());
                         }
                         else
                         {
@@ -97,18 +97,18 @@ namespace CloudStorage
                             await dud.W("options");
                             await dud.Lq();
                             await f("path", path, 2);
-                            FormatEntryState(dwm, modeText);
+                            FormatEntryState(searchMode, modeText);
                             await i("file_status", modeText.GetText());
                             await ((ClientBase)this).R("filename_only", Q);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
-                            ParseValues(dwk.GetText(), ",", values);
+                            ParseValues(fileCategories.GetText(), ",", values);
                             await X("file_categories", values, 2);
-                            ParseValues(dwl.GetText(), ",", values);
+                            ParseValues(fileExtensions.GetText(), ",", values);
                             await X("file_extensions", values, 2);
-                            if (dwc > 0)
+                            if (maxSearchResults > 0)
                             {
-                                await f("max_results", dwc);
+                                await f("max_results", maxSearchResults);
                             }
                             await dud.LE();
                         }
@@ -122,7 +122,7 @@ namespace CloudStorage
             // Prior results are kept only when the same mode ran last and this call is a
             // continuation, so continued pages accumulate; any fresh listing or mode switch starts
             // from an empty collection.
-            if (!((iby) && (dwx == mode)) || (!isContinuation))
+            if (!((AccumulatePages) && (lastListMode == mode)) || (!isContinuation))
                 j.Clear();
             await LoadEntriesAsync();
             if (mode != 2)
@@ -175,7 +175,7 @@ namespace CloudStorage
                 }
             }
             // Remembering the mode lets the next call decide whether to keep accumulated results.
-            dwx = mode;
+            lastListMode = mode;
         }
     }
 }

@@ -86,7 +86,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       ChunkInfo link = new ChunkInfo();
       linkPath.Format("/json/links/[%d]", i);
       await LoadSharedLinkAsync(linkPath.GetText(), link);
-      dvq.Add(link);
+      sharedLinks.Add(link);
       FireSharedLinkList(link.GetLocation(), link.GetMime(), link.GetHash(), link.GetChecksum(), link.GetChunkIndex(), link.GetChunkCount(), link.GetName());
       link = null;
     }

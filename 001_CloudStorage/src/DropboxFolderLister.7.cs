@@ -108,11 +108,11 @@ namespace CloudStorage
 			if (count < 0) {
 				count = data.Length;
 			}
-			if ((dwt.x()) && !(skipAuthorization) && (dvu.Length() == 0)) {
-				if (dwt.I()) {
-					await dwt.v(false);
+			if ((oauthFlow.x()) && !(skipAuthorization) && (accessToken.Length() == 0)) {
+				if (oauthFlow.I()) {
+					await oauthFlow.v(false);
 				}
-				Ql(dwt.M());
+				Ql(oauthFlow.M());
 			}
 			TextBuffer2 argBuilder = new TextBuffer2();
 			try {

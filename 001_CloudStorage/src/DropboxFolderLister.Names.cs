@@ -47,34 +47,15 @@ namespace CloudStorage {
 		private TextBuffer2 updateRevision { get { return revisionId; } }
 		private int O { get { return maxResults; } }
 		private new int k { get { return maxRevisionResults; } }
-		private int dwc { get { return maxSearchResults; } }
-		private int dwb { get { return listRevisionsMode; } }
-		private int dwm { get { return searchMode; } }
-		private int dvz { get { return downloadType; } }
 		private new int y { get { return thumbnailFormat; } }
-		private int dwp { get { return thumbnailMode; } }
-		private int dwq { get { return thumbnailSize; } }
 		private new bool Q { get { return filenameOnly; } }
-		private TextBuffer2 dwk { get { return fileCategories; } }
-		private TextBuffer2 dwl { get { return fileExtensions; } }
-		private TextBuffer2 dvv { get { return pageCursor; } }
-		private TextBuffer2 dwj { get { return continueCursor; } }
 		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
-		private TextBuffer2 dwn { get { return searchCursor; } }
-		private int dwx { get { return lastListMode; } set { lastListMode = value; } }
-		private bool iby { get { return AccumulatePages; } }
-		private bool icq { get { return busy; } set { busy = value; } }
 		private ByteBuffer2 responseTarget { get { return content; } }
-		private OAuthAuthorizer dwt { get { return oauthFlow; } }
-		private TextBuffer2 dvu { get { return accessToken; } }
 		/// <summary>The request goes without the Authorization header (longpoll).</summary>
 		private bool skipAuthorization { get { return uploadStarted; } set { uploadStarted = value; } }
 		/// <summary>The request goes without a Content-Type (no body).</summary>
 		private bool omitRequestBody { get { return uploadFinished; } set { uploadFinished = value; } }
-		private ObjectList2 icp { get { return AdditionalHeaders; } }
-		private ObjectList2 dvq { get { return sharedLinks; } }
 		private ObjectList2 Resources { get { return j; } }
-		private LocalFileHolder icf { get { return LocalFileStore; } }
 		private IAuthMethod icm { get { return DownloadStream; } }
 		private IDropboxListing eventSink { get { return listener; } }
 		private JsonBodyWriter jsonWriter { get { return dud; } }

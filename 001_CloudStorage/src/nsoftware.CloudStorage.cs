@@ -647,8 +647,8 @@ namespace CloudStorage {
             }
             // The first parameter is preceded by '?' and every later one by '&'. When no
             // parameters were collected, the url is left without a query string.
-            for (int index = 0; index < icp.Count; index++) {
-                QueryParam param = (QueryParam)icp[index];
+            for (int index = 0; index < AdditionalHeaders.Count; index++) {
+                QueryParam param = (QueryParam)AdditionalHeaders[index];
                 output.Append(index > 0 ? '&' : '?');
                 output.AppendUrlEncoded(param.x());
                 output.Append('=');
