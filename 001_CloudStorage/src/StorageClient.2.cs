@@ -200,13 +200,13 @@ namespace CloudStorage {
           this.session.thumbnailBytes.l();
           this.session.fileName.Clear();
           this.session.sessionEndpointsStatus.Clear();
-          this.session.linkBuilder.Clear();
+          this.session.retryAfter.Clear();
           this.session.description.Clear();
           this.session.pendingBuilder.Clear();
           this.session.scratchBuilder.Clear();
           this.session.clientModifiedTime.Clear();
           this.session.sessionExpiresAt.Clear();
-          this.session.sessionTimestamp.Clear();
+          this.session.versionId.Clear();
           this.session.fieldList.Clear();
           this.session.userAgentBuilder.Clear();
           this.session.tokenManager.g("https://app.box.com/api/oauth2/authorize", "https://api.box.com/oauth2/token", "");
@@ -491,9 +491,9 @@ namespace CloudStorage {
               result = ((FileRequestOptions)this.session.webhookList[this.sharedLinkIndex]).bm();
             } else if(this.query.H("RetryAfter")) {
               if(this.query.a()) {
-                result = this.session.linkBuilder.GetText();
+                result = this.session.retryAfter.GetText();
               } else {
-                this.session.linkBuilder.Set(this.query.U());
+                this.session.retryAfter.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ThumbnailFormat")) {
@@ -527,9 +527,9 @@ namespace CloudStorage {
               }
             } else if(this.query.H("VersionId")) {
               if(this.query.a()) {
-                result = this.session.sessionTimestamp.GetText();
+                result = this.session.versionId.GetText();
               } else {
-                this.session.sessionTimestamp.Set(this.query.U());
+                this.session.versionId.Set(this.query.U());
                 result = "";
               }
             } else if(this.session.tokenManager != null && this.session.tokenManager.r(this.query)) {

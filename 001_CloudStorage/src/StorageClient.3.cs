@@ -37,7 +37,7 @@ await this.dud.Lq();
 await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.dud.LE();
 // Only files send a version; for folders the value is empty.
-await this.f("version", hasFile ? this.dct.GetText() : "", 2);
+await this.f("version", hasFile ? this.versionId.GetText() : "", 2);
 await this.dud.LE();
 await this.T(request.GetText(), 2, this.dud.r());
 string result = await ParseResourceIdAsync(hasFile);
@@ -119,10 +119,10 @@ long expectedSize = -1L;
 bool useThumbnail;
 if (dck == 0)
 {
-long contentLength = await ReadSizeAsync(fileId, dct.GetText());
+long contentLength = await ReadSizeAsync(fileId, versionId.GetText());
 expectedSize = contentLength;
 path.Set("/content");
-AddHeaderIfValue("version", dct.GetText());
+AddHeaderIfValue("version", versionId.GetText());
 useThumbnail = true;
 }
 else
@@ -133,7 +133,7 @@ path.Format("/thumbnail.%s", thumbnailQuery.GetText());
 W(dcs, thumbnailQuery);
 jR("min_height", thumbnailQuery.GetText());
 jR("min_width", thumbnailQuery.GetText());
-dcq.Clear();
+retryAfter.Clear();
 useThumbnail = false;
 }
 
@@ -143,8 +143,8 @@ await DownloadRangeAsync(query.GetText(), useThumbnail, expectedSize);
 if (dck == 1) {
    // A non-empty Retry-After header after a thumbnail request means the image is not ready yet, so
    // the call fails with 700 instead of returning.
-   dcq.Set(GetHeaderValue("Retry-After"));
-   if (dcq.Length() > 0) throw new ApiException(700, "The thumbnail is not ready yet; retry the request later.");
+   retryAfter.Set(GetHeaderValue("Retry-After"));
+   if (retryAfter.Length() > 0) throw new ApiException(700, "The thumbnail is not ready yet; retry the request later.");
 }
 
 }
@@ -164,8 +164,8 @@ this.ValidateParameter("ResourceId", fileId, true, true, true);
 FileRequestOptions item = new FileRequestOptions();
 await RefreshFolder(GetLength(fileId) > 0 ? fileId : "d:0", item);
 // Cleared first so the list holds only the freshly loaded item.
-dcd.Clear();
-dcd.Add(item);
+webhookList.Clear();
+webhookList.Add(item);
 FireResourceList(item.I(), item.bR(), item.q(), item.bl(), item.D(), item.Z(), item.bq(), item.bI(), item.v(), item.l(), item.bE(), item.bC());
 }
 

@@ -81,9 +81,9 @@ namespace CloudStorage {
               );
           }
           // Strips every "d:" from the ancestor folder filter value before the search is sent.
-          int AncestorIndex = FindHeaderIndex(dcc, "ancestor_folder_ids");
+          int AncestorIndex = FindHeaderIndex(folderItems, "ancestor_folder_ids");
           if (AncestorIndex > -1) {
-            QueryParam Ancestor = (QueryParam)dcc[AncestorIndex];
+            QueryParam Ancestor = (QueryParam)folderItems[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
             AncestorRequest.Set(Ancestor.I());
             AncestorRequest.Replace("d:", "");
@@ -113,7 +113,7 @@ namespace CloudStorage {
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.
       if (!(iby && dda == Mode) || !HasMore) {
-        dcd.Clear(); // clear the "current" buffer, unless we're asking for more data
+        webhookList.Clear(); // clear the "current" buffer, unless we're asking for more data
       }
       // Only version listings pass the id along; other modes pass an empty string.
       await LoadEntries(Mode == 3 ? FolderId : "");
@@ -191,8 +191,8 @@ namespace CloudStorage {
       if (HasTags) {
         StringList2 TagList = new StringList2();
         M(TagList);
-        WriteJoinedValues(TagList, ",", ics);
-        Sink.K(ics.GetText());
+        WriteJoinedValues(TagList, ",", tempBuilder2);
+        Sink.K(tempBuilder2.GetText());
       }
       bool HasSpaceAmount = await l("/json/space_amount");
       if (HasSpaceAmount) {
@@ -220,7 +220,7 @@ namespace CloudStorage {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
           await ParseResourceAsync(Request.GetText(), Entry);
-          dcd.Add(Entry);
+          webhookList.Add(Entry);
           FireResourceList(Entry.I(), Entry.bR(), Entry.q()
             , Entry.bl(), Entry.D(), Entry.Z(), Entry.bq(), Entry.bI(), Entry.v(), Entry.l(),
             Entry.bE(), Entry.bC());

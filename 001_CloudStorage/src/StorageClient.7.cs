@@ -65,7 +65,7 @@ namespace CloudStorage
                     Owner.ValidateLocalFileReadable();
                     SessionBody = new TextBuffer2();
                     IsSessionCreated = false;
-                    FileSize = Owner.GetUploadSize(Owner.dco);
+                    FileSize = Owner.GetUploadSize(Owner.uploadBuffer);
                     // A non-zero result from the request check, or an empty file uploaded as a new
                     // version, ends the operation without sending anything and without running the
                     // cleanup in the finally block below.
@@ -78,7 +78,7 @@ namespace CloudStorage
                     if ((FileSize > 0L || Owner.UploadStream != null) && Owner.IsEncryptionConfigured())
                     {
                         Owner.GenerateTempPath(SessionBody);
-                        if (Suspend(Owner.ProcessFileAsync(SessionBody.GetText(), true, Owner.dco, Owner.UploadStream), 0, ref state, ref step))
+                        if (Suspend(Owner.ProcessFileAsync(SessionBody.GetText(), true, Owner.uploadBuffer, Owner.UploadStream), 0, ref state, ref step))
                         {
                             return false;
                         }
@@ -286,7 +286,7 @@ namespace CloudStorage
                             }
                             // Every part is sent before the whole-file digest is computed, and the
                             // commit needs that digest.
-                            if (Suspend(Owner.TransferFileAsync(FileSize, Owner.dco, SessionBody.GetText()), 13, ref state, ref step)) return false;
+                            if (Suspend(Owner.TransferFileAsync(FileSize, Owner.uploadBuffer, SessionBody.GetText()), 13, ref state, ref step)) return false;
                             break;
                         case 13:
                             Resume(ref state);

@@ -19,19 +19,13 @@ namespace CloudStorage {
 		private bool ddb;
 		private bool isDownload;
 
-		private ObjectList2 dcd { get { return webhookList; } }
-		private ObjectList2 dcc { get { return folderItems; } }
 		private ObjectList2 icp { get { return AdditionalHeaders; } }
 		private TransferState dca { get { return pageMetadata; } }
-		private TextBuffer2 dct { get { return sessionTimestamp; } }
-		private TextBuffer2 dcq { get { return linkBuilder; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
 		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }
-		private TextBuffer2 ics { get { return tempBuilder2; } }
 		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
 		private new TextBuffer2 y { get { return scratchBuilder; } }
-		private ByteBuffer2 dco { get { return uploadBuffer; } }
 		private ByteBuffer2 transferStream { get { return thumbnailBytes; } }
 		private int dck { get { return downloadType; } }
 		private int dcs { get { return thumbnailSize; } }

@@ -569,7 +569,7 @@ namespace CloudStorage
         TextBuffer2 scratchBuilder = new TextBuffer2();
         TextBuffer2 clientModifiedTime = new TextBuffer2();
         TextBuffer2 sessionExpiresAt = new TextBuffer2();
-        TextBuffer2 sessionTimestamp = new TextBuffer2();
+        TextBuffer2 versionId = new TextBuffer2();
         TextBuffer2 fieldList = new TextBuffer2();
 
         IFileResource listener = null;
@@ -588,7 +588,7 @@ namespace CloudStorage
         ByteBuffer2 thumbnailBytes = new ByteBuffer2();
         TextBuffer2 fileName = new TextBuffer2();
         TextBuffer2 sessionEndpointsStatus = new TextBuffer2();
-        TextBuffer2 linkBuilder = new TextBuffer2();
+        TextBuffer2 retryAfter = new TextBuffer2();
         TextBuffer2 description = new TextBuffer2();
 
         int createLinkAccess;
