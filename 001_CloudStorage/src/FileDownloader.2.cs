@@ -113,10 +113,10 @@ namespace CloudStorage
                     // With the true flag, SplitPath fills remoteTempPath and remoteTempName from
                     // the staged remote path. The path part is passed to XB and dqh.e before any
                     // probe or send.
-                    TransferBase.SplitPath(stagingArea.K(), remoteTempPath, remoteTempName, true);
+                    TransferBase.SplitPath(stagingArea.GetText(), remoteTempPath, remoteTempName, true);
                     Owner.XB(remoteTempPath);
                     Owner.dqh.a(0L);
-                    Owner.dqh.e(remoteTempPath.K());
+                    Owner.dqh.e(remoteTempPath.GetText());
                 }
 
                 // The existence probe runs only when Owner.Q is false, meaning overwriting is not
@@ -130,7 +130,7 @@ namespace CloudStorage
                     {
                         // A successful pg means the name already exists. An ApiException from pg
                         // means it is free, so that error is kept and not rethrown.
-                        if (resume < 0 && Suspend(Owner.dqh.pg(remoteTempName.K()).GetAwaiter(), 0))
+                        if (resume < 0 && Suspend(Owner.dqh.pg(remoteTempName.GetText()).GetAwaiter(), 0))
                             return false;
                         Complete();
 
@@ -155,7 +155,7 @@ namespace CloudStorage
                 if (resume < 2)
                 {
                     Complete();
-                    if (Suspend(Owner.dqh.pt(remoteTempName.K()).GetAwaiter(), 2))
+                    if (Suspend(Owner.dqh.pt(remoteTempName.GetText()).GetAwaiter(), 2))
                         return false;
                 }
 
@@ -172,7 +172,7 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqi.a(0L);
-                    if (Suspend(Owner.dqi.U(stagingArea.K()).GetAwaiter(), 4))
+                    if (Suspend(Owner.dqi.U(stagingArea.GetText()).GetAwaiter(), 4))
                         return false;
                 }
 
@@ -189,7 +189,7 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqj.a(0L);
-                    if (Suspend(Owner.dqj.W(stagingArea.K()).GetAwaiter(), 6))
+                    if (Suspend(Owner.dqj.W(stagingArea.GetText()).GetAwaiter(), 6))
                         return false;
                 }
 
@@ -208,7 +208,7 @@ namespace CloudStorage
                     Owner.dqk.a(0L);
                     // Owner.Q is passed through, so this client's send is told whether overwriting
                     // is allowed. No separate probe is made here.
-                    if (Suspend(Owner.dqk.a(stagingArea.K(), Owner.Q).GetAwaiter(), 8))
+                    if (Suspend(Owner.dqk.a(stagingArea.GetText(), Owner.Q).GetAwaiter(), 8))
                         return false;
                 }
 
@@ -227,7 +227,7 @@ namespace CloudStorage
 
                     // keepExisting is reset before the await, so a resumed move sees the value
                     // chosen on first entry.
-                    if (SuspendOnBool(Owner.dql.M(stagingArea.K()).GetAwaiter(), 9))
+                    if (SuspendOnBool(Owner.dql.M(stagingArea.GetText()).GetAwaiter(), 9))
                         return false;
                 }
 
@@ -244,7 +244,7 @@ namespace CloudStorage
                         // Otherwise it is removed with U before the new one is sent with f.
                         if (Owner.t)
                             keepExisting = true;
-                        else if (Suspend(Owner.dql.U(stagingArea.K()).GetAwaiter(), 10))
+                        else if (Suspend(Owner.dql.U(stagingArea.GetText()).GetAwaiter(), 10))
                             return false;
                     }
                 }
@@ -266,15 +266,15 @@ namespace CloudStorage
 
                     if (keepExisting)
                     {
-                        if (Suspend(Owner.dql.x(stagingArea.K()).GetAwaiter(), 12))
+                        if (Suspend(Owner.dql.x(stagingArea.GetText()).GetAwaiter(), 12))
                             return false;
                     }
                     else
                     {
-                        TransferBase.SplitPath(stagingArea.K(), chunkSource, chunkTarget, false);
+                        TransferBase.SplitPath(stagingArea.GetText(), chunkSource, chunkTarget, false);
                         // States 12 and 13 both skip every block on resume and land on the final
                         // Complete.
-                        if (Suspend(Owner.dql.f(chunkSource.K(), chunkTarget.K()).GetAwaiter(), 13))
+                        if (Suspend(Owner.dql.f(chunkSource.GetText(), chunkTarget.GetText()).GetAwaiter(), 13))
                             return false;
                     }
                 }
@@ -289,10 +289,10 @@ namespace CloudStorage
                 {
                     fileStage = new TextBuffer2();
                     fileStageName = new TextBuffer2();
-                    TransferBase.SplitPath(stagingArea.K(), fileStage, fileStageName, true);
+                    TransferBase.SplitPath(stagingArea.GetText(), fileStage, fileStageName, true);
                     Owner.XB(fileStage);
                     Owner.dqm.a(0L);
-                    Owner.dqm.e(fileStage.K());
+                    Owner.dqm.e(fileStage.GetText());
                 }
 
                 // Same probe pattern as in RunPoint0, using state 14, the dqm client and
@@ -304,7 +304,7 @@ namespace CloudStorage
 
                     try
                     {
-                        if (resume < 0 && Suspend(Owner.dqm.pg(fileStageName.K()).GetAwaiter(), 14))
+                        if (resume < 0 && Suspend(Owner.dqm.pg(fileStageName.GetText()).GetAwaiter(), 14))
                             return false;
                         Complete();
 
@@ -325,7 +325,7 @@ namespace CloudStorage
                 if (resume < 16)
                 {
                     Complete();
-                    if (Suspend(Owner.dqm.pt(fileStageName.K()).GetAwaiter(), 16))
+                    if (Suspend(Owner.dqm.pt(fileStageName.GetText()).GetAwaiter(), 16))
                         return false;
                 }
 
@@ -345,7 +345,7 @@ namespace CloudStorage
 
                     // When overwriting is allowed, no probe is made, and the later CompleteBool is
                     // skipped because freshCheck is false.
-                    if (freshCheck && SuspendOnBool(Owner.dqn.T(stagingArea.K()).GetAwaiter(), 17))
+                    if (freshCheck && SuspendOnBool(Owner.dqn.T(stagingArea.GetText()).GetAwaiter(), 17))
                         return false;
                 }
 
@@ -368,7 +368,7 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqn.a(0L);
-                    if (Suspend(Owner.dqn.I(stagingArea.K()).GetAwaiter(), 19))
+                    if (Suspend(Owner.dqn.I(stagingArea.GetText()).GetAwaiter(), 19))
                         return false;
                 }
 
@@ -382,7 +382,7 @@ namespace CloudStorage
                 {
                     altSource = new TextBuffer2();
                     altTarget = new TextBuffer2();
-                    if (SuspendOnBool(Owner.dqo.H(stagingArea.K()).GetAwaiter(), 20))
+                    if (SuspendOnBool(Owner.dqo.H(stagingArea.GetText()).GetAwaiter(), 20))
                         return false;
                 }
 
@@ -397,7 +397,7 @@ namespace CloudStorage
                         if (!Owner.Q)
                             throw new ApiException(608, "Item with the same name already exists.");
 
-                        if (Suspend(Owner.dqo.g(stagingArea.K()).GetAwaiter(), 21))
+                        if (Suspend(Owner.dqo.g(stagingArea.GetText()).GetAwaiter(), 21))
                             return false;
                     }
                 }
@@ -416,8 +416,8 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqo.a(0L);
-                    TransferBase.SplitPath(stagingArea.K(), altSource, altTarget, false);
-                    if (Suspend(Owner.dqo.x(altSource.K(), altTarget.K()).GetAwaiter(), 23))
+                    TransferBase.SplitPath(stagingArea.GetText(), altSource, altTarget, false);
+                    if (Suspend(Owner.dqo.x(altSource.GetText(), altTarget.GetText()).GetAwaiter(), 23))
                         return false;
                 }
 
@@ -436,7 +436,7 @@ namespace CloudStorage
                     Owner.dqp.a(0L);
                     // Same as the dqk routine: the overwrite flag is handed to Q instead of
                     // probing first.
-                    if (Suspend(Owner.dqp.Q(stagingArea.K(), Owner.Q).GetAwaiter(), 25))
+                    if (Suspend(Owner.dqp.Q(stagingArea.GetText(), Owner.Q).GetAwaiter(), 25))
                         return false;
                 }
 
@@ -453,7 +453,7 @@ namespace CloudStorage
                     notFresh = !Owner.Q;
                     notFreshCheck = notFresh;
 
-                    if (notFreshCheck && SuspendOnBool(Owner.dqq.g(stagingArea.K()).GetAwaiter(), 26))
+                    if (notFreshCheck && SuspendOnBool(Owner.dqq.g(stagingArea.GetText()).GetAwaiter(), 26))
                         return false;
                 }
 
@@ -476,7 +476,7 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqq.a(0L);
-                    if (Suspend(Owner.dqq.S(stagingArea.K()).GetAwaiter(), 28))
+                    if (Suspend(Owner.dqq.S(stagingArea.GetText()).GetAwaiter(), 28))
                         return false;
                 }
 
@@ -494,7 +494,7 @@ namespace CloudStorage
                     Complete();
                     Owner.dqr.a(0L);
                     // Same as the dqk routine: the overwrite flag is handed to v.
-                    if (Suspend(Owner.dqr.v(stagingArea.K(), Owner.Q).GetAwaiter(), 30))
+                    if (Suspend(Owner.dqr.v(stagingArea.GetText(), Owner.Q).GetAwaiter(), 30))
                         return false;
                 }
 
@@ -512,7 +512,7 @@ namespace CloudStorage
                     Complete();
                     Owner.R.a(0L);
                     // Same as the dqk routine: the overwrite flag is handed to Q on R.
-                    if (Suspend(Owner.R.Q(stagingArea.K(), Owner.Q).GetAwaiter(), 32))
+                    if (Suspend(Owner.R.Q(stagingArea.GetText(), Owner.Q).GetAwaiter(), 32))
                         return false;
                 }
 
@@ -532,7 +532,7 @@ namespace CloudStorage
                     mirrorFresh = !Owner.Q;
                     mirrorExists = mirrorFresh;
 
-                    if (mirrorExists && SuspendOnBool(Owner.dqs.M(stagingArea.K()).GetAwaiter(), 33))
+                    if (mirrorExists && SuspendOnBool(Owner.dqs.M(stagingArea.GetText()).GetAwaiter(), 33))
                         return false;
                 }
 
@@ -555,8 +555,8 @@ namespace CloudStorage
                 {
                     Complete();
                     Owner.dqs.a(0L);
-                    TransferBase.SplitPath(stagingArea.K(), mirrorSource, mirrorTarget, false);
-                    if (Suspend(Owner.dqs.C(mirrorSource.K(), mirrorTarget.K()).GetAwaiter(), 35))
+                    TransferBase.SplitPath(stagingArea.GetText(), mirrorSource, mirrorTarget, false);
+                    if (Suspend(Owner.dqs.C(mirrorSource.GetText(), mirrorTarget.GetText()).GetAwaiter(), 35))
                         return false;
                 }
 
@@ -570,10 +570,10 @@ namespace CloudStorage
                 {
                     backupSource = new TextBuffer2();
                     backupTarget = new TextBuffer2();
-                    TransferBase.SplitPath(stagingArea.K(), backupSource, backupTarget, true);
+                    TransferBase.SplitPath(stagingArea.GetText(), backupSource, backupTarget, true);
                     Owner.XB(backupSource);
                     Owner.dqt.a(0L);
-                    Owner.dqt.e(backupSource.K());
+                    Owner.dqt.e(backupSource.GetText());
                 }
 
                 // Same probe pattern as in RunPoint0, using state 36, the dqt client and
@@ -585,7 +585,7 @@ namespace CloudStorage
 
                     try
                     {
-                        if (resume < 0 && Suspend(Owner.dqt.pg(backupTarget.K()).GetAwaiter(), 36))
+                        if (resume < 0 && Suspend(Owner.dqt.pg(backupTarget.GetText()).GetAwaiter(), 36))
                             return false;
                         Complete();
 
@@ -606,7 +606,7 @@ namespace CloudStorage
                 if (resume < 38)
                 {
                     Complete();
-                    if (Suspend(Owner.dqt.pt(backupTarget.K()).GetAwaiter(), 38))
+                    if (Suspend(Owner.dqt.pt(backupTarget.GetText()).GetAwaiter(), 38))
                         return false;
                 }
 

@@ -11,14 +11,14 @@ namespace CloudStorage {
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			this.Q(prefix, "/type");
-			buffer.S(base.I());
-			if (buffer.Z("file_version") || buffer.eQ("file"))
+			buffer.Set(base.I());
+			if (buffer.EqualsIgnoreCase("file_version") || buffer.StartsWith("file"))
 			{
 				item.ps(0);
 			}
 			else
 			{
-				if (!buffer.Z("folder"))
+				if (!buffer.EqualsIgnoreCase("folder"))
 				{
 					throw new ApiException(600, "Couldn't parse resource; unsupported type.");
 				}
@@ -61,7 +61,7 @@ namespace CloudStorage {
 			// after the type step.
 			if (await this.t(prefix, "/id"))
 			{
-				if (buffer.Z("file_version"))
+				if (buffer.EqualsIgnoreCase("file_version"))
 				{
 					item.py(base.I());
 				}
@@ -135,12 +135,12 @@ namespace CloudStorage {
 			{
 				StringList2 tags = new StringList2();
 				this.M(tags);
-				this.I(tags, ",", buffer);
-				item.pw(buffer.K());
+				this.WriteJoinedValues(tags, ",", buffer);
+				item.pw(buffer.GetText());
 			}
 			if (await this.t(prefix, "/item_status"))
 			{
-				item.pU(((CharsetHolder)this).C("active", base.I()) != 0);
+				item.pU(CompareNames("active", base.I()) != 0);
 			}
 			if (await this.t(prefix, "/trashed_at") && !this.pJ())
 			{
@@ -173,7 +173,7 @@ namespace CloudStorage {
 	
 		protected async Task CompleteRequestAsync(string requestPath, string requestBody)
 		{
-			this.isRefreshing = true;
+			this.skipQueryParameters = true;
 			this.LX("application/json");
 			await this.T(requestPath, 2, requestBody);
 			this.ReadSessionInfo();
@@ -186,39 +186,39 @@ namespace CloudStorage {
 		private async Task ListUploadedFragmentsAsync(TextBuffer2 parts)
 		{
 			TextBuffer2 url = new TextBuffer2();
-			this.jy(this.sessionEndpointsStatus.K(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
-			url.S(this.sessionEndpointsStatus.K());
-			url.v("/parts");
+			this.jy(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
+			url.Set(this.sessionEndpointsStatus.GetText());
+			url.Append("/parts");
 			this.LX("");
-			parts.D();
+			parts.Clear();
 			TextBuffer2 page = new TextBuffer2();
 			do
 			{
-				this.isRefreshing = true;
+				this.skipQueryParameters = true;
 				// The first request carries no offset because page starts empty.
-				if (page.W() > 0)
+				if (page.Length() > 0)
 				{
-					this.jR("offset", page.K());
+					this.jR("offset", page.GetText());
 				}
-				await this.T(url.K(), 1, "");
+				await this.T(url.GetText(), 1, "");
 				this.due.e(true);
 				if (!await this.c("/json/entries", page))
 				{
 					throw new ApiException(600, "Failed to commit resumable upload.");
 				}
-				page.n(page.eM('[') + 1, page.el(']'));
-				page.x();
+				page.KeepRange(page.IndexOf('[') + 1, page.LastIndexOf(']'));
+				page.Trim();
 				// A comma goes only between pages, so the result never starts with one.
-				if (parts.W() > 0)
+				if (parts.Length() > 0)
 				{
-					parts.r(',');
+					parts.Append(',');
 				}
-				parts.v(page.K());
+				parts.Append(page.GetText());
 				// page is reused. What it holds after this call is sent as the offset on the next
 				// pass, and an empty page ends the loop.
 				await this.BuildRequestAsync(page);
 			}
-			while (page.W() > 0);
+			while (page.Length() > 0);
 		}
 	}
 }
