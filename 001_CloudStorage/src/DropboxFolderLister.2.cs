@@ -36,7 +36,7 @@ namespace CloudStorage
 			// which is the get_thumbnail case below.
 			if (!isFolder && downloadType == 1)
 			{
-				FormatThumbnailFormat(y, request);
+				FormatThumbnailFormat(thumbnailFormat, request);
 				await i("format", request.GetText());
 				FormatThumbnailMode(thumbnailMode, request);
 				await i("mode", request.GetText());
@@ -124,9 +124,9 @@ namespace CloudStorage
 			await i("path", request.GetText());
 			await base.R("recursive", recurseSubfolders);
 			await base.R("include_deleted", N);
-			await base.R("include_mounted_folders", A);
-			if (O > 0)
-				await f("limit", O);
+			await base.R("include_mounted_folders", includeMounted);
+			if (maxResults > 0)
+				await f("limit", maxResults);
 			await dud.LE();
 			await T(url.GetText(), 2, dud.r());
 			bool hasCursor = await l("/json/cursor");

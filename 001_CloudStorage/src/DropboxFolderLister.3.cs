@@ -57,7 +57,7 @@ namespace CloudStorage
                 await i("mode", cursor);
             };
             await R("autorename", dwh);
-            await f("client_modified", f(clientModifiedTime.GetText(), d.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await f("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
             await R("mute", muteFileUploads);
             await dud.LE();
             // Closes the commit object opened above, so the condition must match the earlier one.

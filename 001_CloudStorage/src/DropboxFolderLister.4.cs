@@ -54,11 +54,11 @@ namespace CloudStorage
                             await i("path", path);
                             await ((ClientBase)this).R("recursive", recurseSubfolders);
                             await ((ClientBase)this).R("include_deleted", N);
-                            await ((ClientBase)this).R("include_mounted_folders", A);
+                            await ((ClientBase)this).R("include_mounted_folders", includeMounted);
                             // A limit of zero or less leaves the page size to the service.
-                            if (O > 0)
+                            if (maxResults > 0)
                             {
-                                await f("limit", O);
+                                await f("limit", maxResults);
                             }
                         }
                         break;
@@ -71,9 +71,9 @@ namespace CloudStorage
                         FormatRevisionsMode(revisionMode, modeText);
                         await i("path", path);
                         await i("mode", modeText.GetText());
-                        if (k > 0)
+                        if (maxRevisionResults > 0)
                         {
-                            await f("limit", k);
+                            await f("limit", maxRevisionResults);
                         }
                         break;
                     }
@@ -99,7 +99,7 @@ namespace CloudStorage
                             await f("path", path, 2);
                             FormatEntryState(searchMode, modeText);
                             await i("file_status", modeText.GetText());
-                            await ((ClientBase)this).R("filename_only", Q);
+                            await ((ClientBase)this).R("filename_only", filenameOnly);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
                             ParseValues(fileCategories.GetText(), ",", values);

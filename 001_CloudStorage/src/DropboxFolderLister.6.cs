@@ -57,13 +57,13 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
     if (isFile) {
       if (await t(path, "/client_modified") != false)
-        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.GetText()));
+        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       if (await t(path, "/export_info/export_as") != false)
         entry.SetKind(I());
       if (await t(path, "/content_hash") != false)
         entry.SetDescription(I());
       if (await t(path, "/server_modified") != false)
-        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", d.GetText()));
+        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       if (await t(path, "/rev") != false) {
         buffer.Set("rev:");
         buffer.Append(I());

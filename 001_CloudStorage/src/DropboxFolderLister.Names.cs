@@ -37,18 +37,11 @@ namespace CloudStorage {
 		private ObjectList2 sharedLinks = new ObjectList2();
 		private TextBuffer2 headers = new TextBuffer2();
 
-		private TextBuffer2 fileName { get { return dateFormat; } }
-		private new TextBuffer2 d { get { return dateFormat; } }
 		private UploadState requestContext { get { return requestOptions; } }
 		private new bool N { get { return isSecure; } }
-		private new bool A { get { return includeMounted; } }
 		private bool dwh { get { return includeDeleted; } }
 		private bool autoRename { get { return includeDeleted; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }
-		private int O { get { return maxResults; } }
-		private new int k { get { return maxRevisionResults; } }
-		private new int y { get { return thumbnailFormat; } }
-		private new bool Q { get { return filenameOnly; } }
 		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
 		private ByteBuffer2 responseTarget { get { return content; } }
 		/// <summary>The request goes without the Authorization header (longpoll).</summary>

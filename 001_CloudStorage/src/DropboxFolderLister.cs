@@ -317,10 +317,10 @@ namespace CloudStorage {
         {
           if (this.request.a())
           {
-            value = this.owner.fileName.GetText();
+            value = this.owner.dateFormat.GetText();
             return true;
           }
-          this.owner.fileName.Set(this.request.U());
+          this.owner.dateFormat.Set(this.request.U());
           value = "";
           return true;
         }
