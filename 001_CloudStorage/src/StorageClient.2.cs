@@ -203,7 +203,7 @@ namespace CloudStorage {
           this.session.retryAfter.Clear();
           this.session.description.Clear();
           this.session.pendingBuilder.Clear();
-          this.session.scratchBuilder.Clear();
+          this.session.clientCreatedTime.Clear();
           this.session.clientModifiedTime.Clear();
           this.session.sessionExpiresAt.Clear();
           this.session.versionId.Clear();
@@ -363,9 +363,9 @@ namespace CloudStorage {
               result = this.session.pageMetadata.S().ToString() ?? "";
             } else if(this.query.H("ClientCreatedTime")) {
               if(this.query.a()) {
-                result = this.session.scratchBuilder.GetText();
+                result = this.session.clientCreatedTime.GetText();
               } else {
-                this.session.scratchBuilder.Set(this.query.U());
+                this.session.clientCreatedTime.Set(this.query.U());
                 result = "";
               }
             } else if(this.query.H("ClientModifiedTime")) {

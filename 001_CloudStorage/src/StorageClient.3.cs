@@ -117,7 +117,7 @@ TextBuffer2 path = new TextBuffer2();
 // Stays -1 on the thumbnail path, where no size is fetched in advance.
 long expectedSize = -1L;
 bool useThumbnail;
-if (dck == 0)
+if (downloadType == 0)
 {
 long contentLength = await ReadSizeAsync(fileId, versionId.GetText());
 expectedSize = contentLength;
@@ -128,9 +128,9 @@ useThumbnail = true;
 else
 {
 TextBuffer2 thumbnailQuery = new TextBuffer2();
-r(A, thumbnailQuery);
+r(thumbnailFormat, thumbnailQuery);
 path.Format("/thumbnail.%s", thumbnailQuery.GetText());
-W(dcs, thumbnailQuery);
+W(thumbnailSize, thumbnailQuery);
 jR("min_height", thumbnailQuery.GetText());
 jR("min_width", thumbnailQuery.GetText());
 retryAfter.Clear();
@@ -140,7 +140,7 @@ useThumbnail = false;
 TextBuffer2 query = new TextBuffer2();
 AppendResourcePath(path.GetText(), fileId, query);
 await DownloadRangeAsync(query.GetText(), useThumbnail, expectedSize);
-if (dck == 1) {
+if (downloadType == 1) {
    // A non-empty Retry-After header after a thumbnail request means the image is not ready yet, so
    // the call fails with 700 instead of returning.
    retryAfter.Set(GetHeaderValue("Retry-After"));

@@ -19,7 +19,7 @@ namespace CloudStorage {
     internal async Task RefreshFolder(System.String FolderPath, FileRequestOptions Fields) {
       TextBuffer2 Request = new TextBuffer2();
       AppendResourcePath("", FolderPath, Request);
-      if (!ContainsHeader(icp, "fields")) {
+      if (!ContainsHeader(AdditionalHeaders, "fields")) {
         jR("fields", defaultResourceFields.GetText());
       }
       try {
@@ -51,8 +51,8 @@ namespace CloudStorage {
         case 0:
         case 2:
           AppendResourcePath("/items", FolderId, Request);
-          if (dcl > 0) {
-            jI("limit", dcl);
+          if (maxResults > 0) {
+            jI("limit", maxResults);
           }
           if (Mode == 0) {
             jR("usemarker", "true");
@@ -71,8 +71,8 @@ namespace CloudStorage {
             );
           jR("query"
             , FolderId);
-          if (dcm > 0) {
-            jI("limit", dcm
+          if (maxSearchResults > 0) {
+            jI("limit", maxSearchResults
               );
           }
           HasMore = dcr.Length() > 0;
@@ -93,8 +93,8 @@ namespace CloudStorage {
         case 3:
           AppendResourcePath("/versions"
             , FolderId, Request);
-          if (dcl > 0) {
-            jI("limit", dcl
+          if (maxResults > 0) {
+            jI("limit", maxResults
               );
           }
           HasMore = dcu.Length() > 0;
@@ -112,7 +112,7 @@ namespace CloudStorage {
       await T(Request.GetText(), 1, "");
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.
-      if (!(iby && dda == Mode) || !HasMore) {
+      if (!(AccumulatePages && dda == Mode) || !HasMore) {
         webhookList.Clear(); // clear the "current" buffer, unless we're asking for more data
       }
       // Only version listings pass the id along; other modes pass an empty string.

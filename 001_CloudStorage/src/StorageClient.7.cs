@@ -215,7 +215,7 @@ namespace CloudStorage
                                 step = StepCloseBody;
                                 break;
                             }
-                            if (Suspend(Owner.f("content_created_at", Owner.y.GetText(), 2), 6, ref state, ref step)) return false;
+                            if (Suspend(Owner.f("content_created_at", Owner.clientCreatedTime.GetText(), 2), 6, ref state, ref step)) return false;
                             break;
                         case 6:
                             Resume(ref state);

@@ -19,25 +19,17 @@ namespace CloudStorage {
 		private bool ddb;
 		private bool isDownload;
 
-		private ObjectList2 icp { get { return AdditionalHeaders; } }
 		private TransferState dca { get { return pageMetadata; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
 		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
 		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }
 		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
-		private new TextBuffer2 y { get { return scratchBuilder; } }
 		private ByteBuffer2 transferStream { get { return thumbnailBytes; } }
-		private int dck { get { return downloadType; } }
-		private int dcs { get { return thumbnailSize; } }
-		private new int A { get { return thumbnailFormat; } }
-		private int dcl { get { return maxResults; } }
-		private int dcm { get { return maxSearchResults; } }
 		private int sharedLinkAccess { get { return createLinkAccess; } }
 		private bool sharedLinkCanDownload { get { return createLinkAllowDownloads; } }
 		private TextBuffer2 sharedLinkPassword { get { return createLinkPassword; } }
 		private TextBuffer2 sharedLinkUnsharedAt { get { return createLinkExpiration; } }
 		private bool computeContentMd5 { get { return hashSimpleUploads; } }
-		private bool iby { get { return AccumulatePages; } }
 		private JsonBodyWriter jsonWriter { get { return dud; } }
 		private JsonBodyReader jsonParser { get { return due; } }
 

@@ -566,7 +566,7 @@ namespace CloudStorage
             item.J(node.Z());
         }
 
-        TextBuffer2 scratchBuilder = new TextBuffer2();
+        TextBuffer2 clientCreatedTime = new TextBuffer2();
         TextBuffer2 clientModifiedTime = new TextBuffer2();
         TextBuffer2 sessionExpiresAt = new TextBuffer2();
         TextBuffer2 versionId = new TextBuffer2();
