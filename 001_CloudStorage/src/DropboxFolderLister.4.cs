@@ -141,36 +141,36 @@ namespace CloudStorage
                         if (pageCursorFound)
                             pageCursorFound = await l("/json/cursor");
                         if (pageCursorFound)
-                            v(I());
+                            SetPageCursor(I());
                         else
-                            v("");
+                            SetPageCursor("");
                         // The reply cursor doubles as the latest-change cursor once the last page
                         // arrives, so it is saved only when no more pages remain.
                         bool latestCursorFound = !morePages;
                         if (latestCursorFound)
                             latestCursorFound = await l("/json/cursor");
                         if (latestCursorFound)
-                            n(I());
+                            SetLatestCursor(I());
                         else
-                            n("");
+                            SetLatestCursor("");
                         break;
                     case 1:
                         bool continueCursorFound = morePages;
                         if (continueCursorFound)
                             continueCursorFound = await l("/json/cursor");
                         if (continueCursorFound)
-                            p(I());
+                            SetContinueCursor(I());
                         else
-                            p("");
+                            SetContinueCursor("");
                         break;
                     case 3:
                         bool searchCursorFound = morePages;
                         if (searchCursorFound)
                             searchCursorFound = await l("/json/cursor");
                         if (searchCursorFound)
-                            ee(I());
+                            SetSearchCursor(I());
                         else
-                            ee("");
+                            SetSearchCursor("");
                         break;
                 }
             }

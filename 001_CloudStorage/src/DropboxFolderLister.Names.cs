@@ -57,10 +57,10 @@ namespace CloudStorage {
 		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
 		private bool IncludeDeleted() { return isSecure; }
 		private void SetSharedLinksMarker(string value) { sharedLinksCursor.Set(value); }
-		private new void v(string value) { pageCursor.Set(value); }
-		private void n(string value) { latestCursor.Set(value); }
-		private new void p(string value) { continueCursor.Set(value); }
-		private void ee(string value) { searchCursor.Set(value); }
+		private void SetPageCursor(string value) { pageCursor.Set(value); }
+		private void SetLatestCursor(string value) { latestCursor.Set(value); }
+		private void SetContinueCursor(string value) { continueCursor.Set(value); }
+		private void SetSearchCursor(string value) { searchCursor.Set(value); }
 		private bool ReadBool() { return S(); }
 		private string ReadText() { return I(); }
 		private string GetText() { return I(); }
