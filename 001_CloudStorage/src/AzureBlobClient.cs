@@ -33,7 +33,7 @@ namespace CloudStorage {
     public void e(byte[] value) { SetContentBytes(value); }
     /// <summary>BlobDelimiter.</summary>
     public string T() { return GetDestinationPath(); }
-    public new void W(string value) { SetDestinationPath(value); }
+    public void W(string value) { SetDestinationPath(value); }
     /// <summary>BlobMarker.</summary>
     public new string b() { return GetSourceName(); }
     public new void U(string value) { SetSourceName(value); }

@@ -136,7 +136,7 @@ namespace CloudStorage
 		{
 			return otherHeaders.GetText();
 		}
-		public void SetOtherHeaders(string value)
+		public new void SetOtherHeaders(string value)
 		{
 			otherHeaders.Set(value);
 		}

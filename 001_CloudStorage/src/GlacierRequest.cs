@@ -187,7 +187,7 @@ namespace CloudStorage {
 			notificationConfig =value;
 		}
 
-		public string GetOtherHeaders() {
+		public new string GetOtherHeaders() {
 			return otherHeaders.GetText();
 		}
 

@@ -184,7 +184,7 @@ namespace CloudStorage {
 		private Task r() { return RequestNextChunk(); }
 		private void Lq(string method) { BeginRequest(method); }
 		private string dL(string text) { return MaskSensitiveHeaders(text, eI); }
-		private new string C(string text, string patterns) { return MaskSensitiveHeaders(text, patterns); }
+		private string C(string text, string patterns) { return MaskSensitiveHeaders(text, patterns); }
 		private void R(string version, int code, string reason) { WriteLog(version, code, reason); }
 		private void OnStatus(string version, int code, string reason) { WriteLog(version, code, reason); }
 		private string tQ() { return GetHttpVersion(); }

@@ -70,7 +70,7 @@ namespace CloudStorage {
 		public string PartMarker() { return partMarker; }
 		public void SetPartMarker(string value) { partMarker = value ?? ""; }
 		public string OtherHeaders() { return otherHeaders; }
-		public void SetOtherHeaders(string value) { otherHeaders = value ?? ""; }
+		public new void SetOtherHeaders(string value) { otherHeaders = value ?? ""; }
 		public int GetServiceProvider() { return serviceProvider; }
 		public void SetServiceProvider(int value) { serviceProvider = value; }
 		public bool GetUseSSL() { return useSSL; }

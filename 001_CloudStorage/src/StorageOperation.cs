@@ -54,7 +54,7 @@ namespace CloudStorage {
 		// ---- the request ----
 		/// <summary>Starts an XML request body.</summary>
 		public void b() { rdo.Start(); }
-		public new void v(string name, string value) { rdo.Element(name, value); }
+		public void v(string name, string value) { rdo.Element(name, value); }
 		public void Z(string header, long value) { q(header, value.ToString()); }
 		public long o(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
 		/// <summary>A new block id (unique within the upload).</summary>
