@@ -6157,7 +6157,7 @@ Partial Class frmMain
         Me.PanelStructureNode.ResumeLayout(False)
         Me.gboxSecurity.ResumeLayout(False)
         Me.gboxWatermarks.ResumeLayout(False)
-        ' Issue 14: the profile settings of 005's main window (QA folder, anchor word/ROI, cloud source and
+        ' The profile settings of 005's main window (QA folder, anchor word/ROI, cloud source and
         ' destination, save to JPG, audit send to QC, barcode regex), each beside its kin on the settings tabs.
         Me.txtQAFolder = New DevComponents.DotNetBar.Controls.TextBoxX() With {.Name = "txtQAFolder", .Size = New Size(200, 21)}
         Me.chkSourceCloud = New System.Windows.Forms.CheckBox() With {.Name = "chkSourceCloud", .Text = "Cloud Source", .AutoSize = True}
