@@ -125,7 +125,7 @@ Partial Public Class frmMain
                     gdviewerminingOverview.DisplayFromGdPictureImage(mvarrenderpage)
                     intCurrentPage = 1
                     If DocTypeProps.enhanceProps.AutoRotate Then
-                        Dim zzi As Integer = 0
+                        Dim intRotation As Integer = 0
                         ' Clears the OCR region set by earlier zone reads, so orientation is
                         ' judged from the whole page.
                         _gdPictureOcr.SetROI(0, 0, 0, 0)
@@ -137,20 +137,20 @@ Partial Public Class frmMain
                         _document.ImageId = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, 0, 0, ImageWidth, ImageHeight)
                         _gdPictureOcr.SetImage(_document.ImageId)
                         If _gdPictureOcr.GetStat = GdPictureStatus.OK Then
-                            zzi = _gdPictureOcr.GetOrientation
+                            intRotation = _gdPictureOcr.GetOrientation
                         End If
 
                         ' The detected orientation is undone by rotating the other way. A page
-                        ' read as 90 gets Rotate270, and one read as 270 gets Rotate90. zzi stays
+                        ' read as 90 gets Rotate270, and one read as 270 gets Rotate90. intRotation stays
                         ' 0 when OCR status is not OK, so nothing is rotated. Only mvarrenderpage
                         ' turns, never CurrentDoc.GDImageID or the PDF.
-                        If zzi = 90 Then
+                        If intRotation = 90 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
                             popupNotification("   Rotated page " & intCurrentPage.ToString & " 90 degrees")
-                        ElseIf zzi = 180 Then
+                        ElseIf intRotation = 180 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
                             popupNotification("   Rotated page " & intCurrentPage.ToString & " 180 degrees")
-                        ElseIf zzi = 270 Then
+                        ElseIf intRotation = 270 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
                             popupNotification("   Rotated Page " & intCurrentPage.ToString & " 270 degrees")
                         End If

@@ -123,7 +123,7 @@ Partial Public Class clsWorkerThread
                             End If
 
                             If DocTypePropsArray(_ThreadId).enhanceProps.AutoRotate Then
-                                Dim detectedlanguage As Integer = 0
+                                Dim itemOrientation As Integer = 0
                                 SetGDROIFull()
                                 ' Orientation detection reads only uppercase letters, digits and
                                 ' periods.
@@ -137,22 +137,22 @@ Partial Public Class clsWorkerThread
                                 _gdPictureOcr(_ThreadId).SetImage(_document(_ThreadId).ImageId)
 
                                 If _gdPictureOcr(_ThreadId).GetStat = GdPicture14.GdPictureStatus.OK Then
-                                    detectedlanguage = _gdPictureOcr(_ThreadId).GetOrientation()
+                                    itemOrientation = _gdPictureOcr(_ThreadId).GetOrientation()
                                 End If
                                 ' Each detected angle is undone with the complementary clockwise
                                 ' turn, so 90 and 270 swap. The detected angle, or 0 when the OCR
                                 ' status is not OK, is stored for the page.
-                                If detectedlanguage = 90 Then
+                                If itemOrientation = 90 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate270FlipNone)
                                     NotifyStatus("   Rotated page " & thisPage.ToString & " 90 degrees")
-                                ElseIf detectedlanguage = 180 Then
+                                ElseIf itemOrientation = 180 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate180FlipNone)
                                     NotifyStatus("   Rotated page " & thisPage.ToString & " 180 degrees")
-                                ElseIf detectedlanguage = 270 Then
+                                ElseIf itemOrientation = 270 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate90FlipNone)
                                     NotifyStatus("   Rotated Page " & thisPage.ToString & " 270 degrees")
                                 End If
-                                threadPages(thisPage).RotationAngle = detectedlanguage
+                                threadPages(thisPage).RotationAngle = itemOrientation
                                 _document(_ThreadId).DiscardOcrResult()
                                 _document(_ThreadId).Close()
                             Else
@@ -345,7 +345,7 @@ BailOut:
                         ' Here OCR reads the working page itself rather than a clone, so the
                         ' rotation lands on the same image that was analysed.
                         If DocTypePropsArray(_ThreadId).enhanceProps.AutoRotate Then
-                            Dim detectedlanguage As Integer = 0
+                            Dim itemOrientation As Integer = 0
                             SetGDROIFull()
                             SetOcrParameters("ABCDEFGHIJKLMNOPQRSTUVWXYZ1234567890.")
                             Dim w As Integer = GDImaging.GetWidth(thisObject)
@@ -355,19 +355,19 @@ BailOut:
                             _gdPictureOcr(_ThreadId).SetImage(_document(_ThreadId).ImageId)
 
                             If _gdPictureOcr(_ThreadId).GetStat = GdPicture14.GdPictureStatus.OK Then
-                                detectedlanguage = _gdPictureOcr(_ThreadId).GetOrientation()
+                                itemOrientation = _gdPictureOcr(_ThreadId).GetOrientation()
                             End If
-                            If detectedlanguage = 90 Then
+                            If itemOrientation = 90 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate270FlipNone)
                                 NotifyStatus("   Rotated page " & thisPage.ToString & " 90 degrees")
-                            ElseIf detectedlanguage = 180 Then
+                            ElseIf itemOrientation = 180 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate180FlipNone)
                                 NotifyStatus("   Rotated page " & thisPage.ToString & " 180 degrees")
-                            ElseIf detectedlanguage = 270 Then
+                            ElseIf itemOrientation = 270 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate90FlipNone)
                                 NotifyStatus("   Rotated Page " & thisPage.ToString & " 270 degrees")
                             End If
-                            threadPages(thisPage).RotationAngle = detectedlanguage
+                            threadPages(thisPage).RotationAngle = itemOrientation
                             _document(_ThreadId).DiscardOcrResult()
                             _document(_ThreadId).Close()
                         Else

@@ -254,21 +254,21 @@ Partial Public Class clsWorkerThread
                 End If
 
             Next
-            Dim MYLAR As String
+            Dim CSVPath As String
             If IndexProps.SaveToCSV Or MiningProps(_ThreadId).SaveCSV Then
                 If DocTypePropsArray(_ThreadId).SaveCSVFrequency = 0 Then
-                    MYLAR = System.IO.Path.GetDirectoryName(outpath) & "\" & System.IO.Path.GetFileNameWithoutExtension(outpath) & ".csv"
+                    CSVPath = System.IO.Path.GetDirectoryName(outpath) & "\" & System.IO.Path.GetFileNameWithoutExtension(outpath) & ".csv"
                 ElseIf DocTypePropsArray(_ThreadId).SaveCSVFrequency = 1 Then
 
-                    MYLAR = System.IO.Path.GetDirectoryName(outpath) & "\" & Now.Date.ToString("yyyy-MM-dd") & "(Batch" & IRSession.BatchCount.ToString & ").csv"
+                    CSVPath = System.IO.Path.GetDirectoryName(outpath) & "\" & Now.Date.ToString("yyyy-MM-dd") & "(Batch" & IRSession.BatchCount.ToString & ").csv"
                 Else
-                    MYLAR = System.IO.Path.GetDirectoryName(outpath) & "\" & Now.Date.ToString("yyyy-MM-dd") & ".csv"
+                    CSVPath = System.IO.Path.GetDirectoryName(outpath) & "\" & Now.Date.ToString("yyyy-MM-dd") & ".csv"
                 End If
 
-                If System.IO.File.Exists(MYLAR) Then
-                    m_sw = File.AppendText(MYLAR)
+                If System.IO.File.Exists(CSVPath) Then
+                    m_sw = File.AppendText(CSVPath)
                 Else
-                    m_sw = File.CreateText(MYLAR)
+                    m_sw = File.CreateText(CSVPath)
                 End If
 
 
@@ -284,9 +284,9 @@ Partial Public Class clsWorkerThread
 
                 m_sw.Close()
                 If DocTypePropsArray(_ThreadId).SaveCSVFrequency = 0 Then
-                    NotifyStatus("   Saved CSV File " & IO.Path.GetFileName(MYLAR))
+                    NotifyStatus("   Saved CSV File " & IO.Path.GetFileName(CSVPath))
                 Else
-                    NotifyStatus("   Appended CSV File " & IO.Path.GetFileName(MYLAR))
+                    NotifyStatus("   Appended CSV File " & IO.Path.GetFileName(CSVPath))
                 End If
             End If
             If IndexProps.SaveTOXML Or MiningProps(_ThreadId).SaveXML Then
