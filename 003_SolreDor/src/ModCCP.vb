@@ -819,8 +819,8 @@ Module ModCCP
         Dim docFile As String = ""
         Dim directory As String = ""
         Dim status As GdPictureStatus
-        Dim oparegoto As Boolean
-        Dim launchness As PdfActionLaunchOperation = Nothing
+        Dim NewWindow As Boolean
+        Dim LaunchOperation As PdfActionLaunchOperation = Nothing
         Dim intPage As Integer = -1
 
         strbmark = inPDF.GetBookmarkTitle(InID)
@@ -853,9 +853,9 @@ Module ModCCP
                     outpdf.SetBookmarkAction(newbmID, myID)
                 End If
             Case 3
-                status = inPDF.GetActionLaunchDestination(bmID, appFile, docFile, directory, launchness, oparegoto)
+                status = inPDF.GetActionLaunchDestination(bmID, appFile, docFile, directory, LaunchOperation, NewWindow)
                 If (status = GdPictureStatus.OK) Then
-                    myID = outpdf.NewActionLaunch(appFile, docFile, directory, launchness, oparegoto)
+                    myID = outpdf.NewActionLaunch(appFile, docFile, directory, LaunchOperation, NewWindow)
                     newbmID = outpdf.NewBookmark(inRoot, strbmark)
                     outpdf.SetBookmarkAction(newbmID, myID)
                 End If

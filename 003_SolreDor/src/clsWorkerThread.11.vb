@@ -157,14 +157,14 @@ Partial Public Class clsWorkerThread
             DocumentCore.Serial = "YOUR-SAUTINSOFT-SERIAL"
             WriteThreadLog("   Loading RedactionDocument", 3)
             Try
-                Dim regexswift As New Regex(inExpression, RegexOptions.IgnoreCase)
+                Dim myReg As New Regex(inExpression, RegexOptions.IgnoreCase)
                 Dim replacecount As Integer = 0
                 Dim replaceindex As Integer
                 Dim replacetotal As Integer = 0
 
                 If doctype.ToLower = "pdfocr" Or doctype.ToLower = "image" Or doctype.ToLower = "pdfimage" Then
                     Dim strPageText As String = TestPDF.GetPageText()
-                    Dim myTextmatches = regexswift.Matches(strPageText, 0)
+                    Dim myTextmatches = myReg.Matches(strPageText, 0)
                     replacetotal = myTextmatches.Count
                     ' A Match from this pattern reports a single capture, so replacecount ends
                     ' equal to replacetotal.
@@ -190,7 +190,7 @@ Partial Public Class clsWorkerThread
                         PDFDocument = DocumentCore.Load(strPDFCloneName)
                     End If
                     replacecount = 0
-                    For Each RedactText As ContentRange In PDFDocument.Content.Find(regexswift)
+                    For Each RedactText As ContentRange In PDFDocument.Content.Find(myReg)
                         If strReplaceMask <> "" Then
                             replacearray(replacecount) = ReplaceCharacters(RedactText.ToString, strReplaceMask)
                             m_Text(replacecount) = RedactText.ToString
@@ -253,11 +253,11 @@ Partial Public Class clsWorkerThread
             Dim lmatch As Match = Nothing
             Dim intLoop As Integer = 0
 
-            Dim eleventh As String = inSearchtext
+            Dim currentpatterntext As String = inSearchtext
             Dim main As Regex
             Dim matchvar As Match
             main = New Regex(myRegex)
-            matchvar = main.Match(eleventh)
+            matchvar = main.Match(currentpatterntext)
             If matchvar.Success Then
                 Console.WriteLine(matchvar.Value)
             End If

@@ -32,7 +32,7 @@ Partial Public Class clsWorkerThread
         Dim suid As String = inDoc.GUIID
         Try
             Dim destFoldership As String = ""
-            Dim destFolderoship As String = ""
+            Dim folderStr As String = ""
 
 
             WriteThreadLog("   ReleaseFile:" & outDestPath, 3)
@@ -51,49 +51,49 @@ Partial Public Class clsWorkerThread
 
             If MiningProps(_ThreadId).FolderString <> "" Then
 
-                destFolderoship = GetThreadOutputString(MiningProps(_ThreadId).FolderString, strBarcodes, strTextmined, "|", 0, "1")
+                folderStr = GetThreadOutputString(MiningProps(_ThreadId).FolderString, strBarcodes, strTextmined, "|", 0, "1")
 
-                If destFolderoship = "" Then
+                If folderStr = "" Then
                     RejectFile(inDoc, infile, "", "No value found for folder naming string:" & MiningProps(_ThreadId).FolderString)
                     ModDB.dbUpdateDocumentStatus(inDoc.GUIID, "Rejected", "", inDoc.PageCount)
                     Return False
                 End If
-                destFolderoship = ModCCP.ReplaceSpecialCharacters(destFolderoship, True)
-                If destFolderoship.ToLower.Contains("%split") Then destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%split", pageNum.ToString)
-                If destFolderoship.ToLower.Contains("%seq") Then destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%seq", pageNum.ToString)
-                If destFolderoship.ToLower.Contains("%page") Then
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%page", pageNum.ToString)
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%Page", pageNum.ToString)
+                folderStr = ModCCP.ReplaceSpecialCharacters(folderStr, True)
+                If folderStr.ToLower.Contains("%split") Then folderStr = Microsoft.VisualBasic.Replace(folderStr, "%split", pageNum.ToString)
+                If folderStr.ToLower.Contains("%seq") Then folderStr = Microsoft.VisualBasic.Replace(folderStr, "%seq", pageNum.ToString)
+                If folderStr.ToLower.Contains("%page") Then
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%page", pageNum.ToString)
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%Page", pageNum.ToString)
                 End If
 
-                If destFolderoship.ToLower.Contains("%workflow") Then
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%workflow", MiningProps(_ThreadId).WorkflowName)
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%Workflow", MiningProps(_ThreadId).WorkflowName)
+                If folderStr.ToLower.Contains("%workflow") Then
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%workflow", MiningProps(_ThreadId).WorkflowName)
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%Workflow", MiningProps(_ThreadId).WorkflowName)
                 End If
 
-                If destFolderoship.ToLower.Contains("%profile") Then
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%profile", MiningProps(_ThreadId).DocumentType)
-                    destFolderoship = Microsoft.VisualBasic.Replace(destFolderoship, "%Profile", MiningProps(_ThreadId).DocumentType)
+                If folderStr.ToLower.Contains("%profile") Then
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%profile", MiningProps(_ThreadId).DocumentType)
+                    folderStr = Microsoft.VisualBasic.Replace(folderStr, "%Profile", MiningProps(_ThreadId).DocumentType)
                 End If
-                If destFolderoship.ToLower.Contains("%qrfolder") Then
+                If folderStr.ToLower.Contains("%qrfolder") Then
                     Dim TempDest As String = ModDB.GetDataKey(strBarcodes, 0, "|")
                     TempDest = System.IO.Path.GetDirectoryName(TempDest)
                     If System.IO.Directory.Exists(TempDest) = False Then
                         ModDB.dbUpdateDocumentStatus(suid, "Rejected", "The Destination directory does not exist.", 0)
                     End If
-                    destFolderoship = destFolderoship.Replace("%qrfolder", TempDest)
-                    If destFolderoship.ToLower.Contains("%barpath") Then
-                        destFolderoship = destFolderoship.Replace("%barpath", ModDB.GetDataKey(strBarcodes, 0, "|"))
-                        outDestPath = destFolderoship & "\" & destFilename & ext
+                    folderStr = folderStr.Replace("%qrfolder", TempDest)
+                    If folderStr.ToLower.Contains("%barpath") Then
+                        folderStr = folderStr.Replace("%barpath", ModDB.GetDataKey(strBarcodes, 0, "|"))
+                        outDestPath = folderStr & "\" & destFilename & ext
                     Else
-                        outDestPath = destFolderoship & "\" & destFilename & ext
+                        outDestPath = folderStr & "\" & destFilename & ext
                     End If
                 Else
-                    If destFolderoship.ToLower.Contains("%barpath") Then
-                        destFolderoship = destFolderoship.Replace("%barpath", ModDB.GetDataKey(strBarcodes, 0, "|"))
-                        outDestPath = destFolderoship & "\" & destFilename & ext
+                    If folderStr.ToLower.Contains("%barpath") Then
+                        folderStr = folderStr.Replace("%barpath", ModDB.GetDataKey(strBarcodes, 0, "|"))
+                        outDestPath = folderStr & "\" & destFilename & ext
                     Else
-                        outDestPath = destFolderoship & "\" & destFilename & ext
+                        outDestPath = folderStr & "\" & destFilename & ext
                         If MiningProps(_ThreadId).DestinationFolder.ToLower.Contains("cloudservice:") = False Then
                             outDestPath = MiningProps(_ThreadId).DestinationFolder & "\" & outDestPath
                         End If
@@ -107,7 +107,7 @@ Partial Public Class clsWorkerThread
 
             If MiningProps(_ThreadId).DestinationFolder.StartsWith("CloudService:") Then
                 NotifyProgress("Saving file " & Path.GetFileName(outDestPath) & " to " & MiningProps(_ThreadId).DestinationFolder)
-                If CreateCloudDirectory(MiningProps(_ThreadId).DestinationFolder, destFolderoship) Then
+                If CreateCloudDirectory(MiningProps(_ThreadId).DestinationFolder, folderStr) Then
                     Return True
                 Else
                     NotifyError("    failed creating cloud folder To the cloud")
@@ -249,12 +249,12 @@ Partial Public Class clsWorkerThread
 
 
                         If MiningProps(_ThreadId).FolderString.ToLower.Contains("barpath") Then
-                            NotifyStatus("   Saved as: " & destFolderoship & "\" & Path.GetFileName(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
+                            NotifyStatus("   Saved as: " & folderStr & "\" & Path.GetFileName(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
                         Else
                             If ModuleStartUp.DocTypePropsArray(_ThreadId).SavetoJPG Then
-                                NotifyStatus("   Saved as: <DestPath>\" & destFolderoship & "\" & Path.GetFileNameWithoutExtension(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
+                                NotifyStatus("   Saved as: <DestPath>\" & folderStr & "\" & Path.GetFileNameWithoutExtension(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
                             Else
-                                NotifyStatus("   Saved as: <DestPath>\" & destFolderoship & "\" & Path.GetFileName(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
+                                NotifyStatus("   Saved as: <DestPath>\" & folderStr & "\" & Path.GetFileName(outDestPath) & " (FreeMem:" & getAvailableRAM & ", Page: " & pageNum.ToString & ")")
                             End If
                         End If
 

@@ -199,7 +199,7 @@ Partial Public Class clsWorkerThread
             Dim ScannerResolution As String
             Dim ScannerColor As String
             Dim resultId As Integer
-            Dim dsursFile As String = ""
+            Dim strWorkOrderFile As String = ""
             If IRSession.AuditDBType.ToLower.StartsWith("sql") Then
                 strAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
                 WriteThreadLog("CollectDITCFiles: Auditing to " & IRSession.AuditDBType & "Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName, 3)
@@ -248,7 +248,7 @@ Partial Public Class clsWorkerThread
                 End If
                 If Not IsDBNull(drProcessing("resultid")) Then
                     resultId = CInt(drProcessing("resultid"))
-                    dsursFile = CStr(drProcessing("WorkOrderResultFilePath"))
+                    strWorkOrderFile = CStr(drProcessing("WorkOrderResultFilePath"))
                 Else
                     resultId = 0
                 End If
@@ -296,7 +296,7 @@ Partial Public Class clsWorkerThread
                     newSSFilename = "c:\accounts\ACMEPrivacyRedaction.pdf"
                 End If
                 If ScannerSelected <> "" And False Then
-                    newSSFilename = dsursFile
+                    newSSFilename = strWorkOrderFile
                 End If
                 extension = Path.GetExtension(newSSFilename)
                 ImageFile = Temp_Path() & scanID & ".tif"

@@ -10,8 +10,8 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub btnDocTypePrevious_Click(sender As Object, e As EventArgs) Handles btnDocTypePrevious.Click
         Try
-            Dim mvardpimateregion As Double
-            Dim mvarimagearea As Double
+            Dim whitePixels As Double
+            Dim blackPixels As Double
             Dim maskClone As Integer
             Dim BlankPageRatio As Double
 
@@ -46,19 +46,19 @@ Partial Public Class frmMain
                     maskClone = _gdPictureImaging.CreateClonedGdPictureImage(mvarrenderpage)
                     _gdPictureImaging.ConvertTo1BppSauvola(maskClone, CSng(0.35))
 
-                    mvardpimateregion = _gdPictureImaging.CountColor(maskClone, Color.White)
-                    mvarimagearea = _gdPictureImaging.CountColor(maskClone, Color.Black)
+                    whitePixels = _gdPictureImaging.CountColor(maskClone, Color.White)
+                    blackPixels = _gdPictureImaging.CountColor(maskClone, Color.Black)
 
                 Else
-                    mvardpimateregion = _gdPictureImaging.CountColor(maskClone, Color.White)
-                    mvarimagearea = _gdPictureImaging.CountColor(maskClone, Color.Black)
+                    whitePixels = _gdPictureImaging.CountColor(maskClone, Color.White)
+                    blackPixels = _gdPictureImaging.CountColor(maskClone, Color.Black)
                 End If
                 ' The black count is floored at 1 before the ratio is taken.
-                If mvarimagearea <= 0 Then mvarimagearea = 1
+                If blackPixels <= 0 Then blackPixels = 1
                 ' Percent of the page that is white beyond the black count, relative to the white
                 ' count. For example, 900,000 white and 100,000 black pixels give (900000 -
                 ' 100000) / 900000 * 100 = 88.89, which shows as "BPR:88.89%".
-                BlankPageRatio = ((mvardpimateregion - mvarimagearea) / mvardpimateregion) * 100
+                BlankPageRatio = ((whitePixels - blackPixels) / whitePixels) * 100
                 ribbonMiningViewer.Text = "Sample File Viewer (BPR:" & BlankPageRatio.ToString("##.##") & "%)"
                 ribbonMiningViewer.Refresh()
             Else
@@ -89,14 +89,14 @@ Partial Public Class frmMain
 
             Dim BarcodeGeneration As Integer
 
-            Dim mvarrendern As String
+            Dim tmpPath As String
 
-            mvarrendern = Temp_Path() & System.Guid.NewGuid.ToString & ".tif"
+            tmpPath = Temp_Path() & System.Guid.NewGuid.ToString & ".tif"
             If MiningProps.BarcodeMining = True Then
 
                 ' ReadBarcodes reads from a file path, so the render is written to a uniquely
                 ' named TIFF first.
-                _gdPictureImaging.SaveAsTIFF(mvarrenderpage, mvarrendern)
+                _gdPictureImaging.SaveAsTIFF(mvarrenderpage, tmpPath)
                 'if file is a doctype set up processing props from saved DocType
                 DocTypeProps = ModuleStartUp.LoadProcessingSettings(MiningProps.DocumentType)
                 'Loads the DocTypeProps to UI
@@ -109,7 +109,7 @@ Partial Public Class frmMain
                 IRServices(1) = ""
                 IRServices.PageBarcodeType(1) = ""
 
-                BarcodeGeneration = IRServices.ReadBarcodes(mvarrendern, 1, 1)
+                BarcodeGeneration = IRServices.ReadBarcodes(tmpPath, 1, 1)
                 txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                 txtBarcodeExtraction.Text = IRServices(1)
                 txtBarcodeType.Text = IRServices.PageBarcodeType(1)
