@@ -371,16 +371,16 @@ Module ModCCP
                 ' RemoveRelativeSegments then drops empty and dot-only segments.
                 OutFile = ReplaceSpecialCharacters(OutFile, True)
                 ' %doc and %split take the zero-based node index here, so the first split is 0.
-                OutFile = Replace(OutFile, "%doc", b.ToString.ToString)
-                OutFile = Replace(OutFile, "%split", b.ToString.ToString)
+                OutFile = Replace(OutFile, "%doc", b.ToString)
+                OutFile = Replace(OutFile, "%split", b.ToString)
                 OutFile = RemoveRelativeSegments(OutFile)
 
                 ' The folder template splits barcodes on DocTypeProps.BarDelimiter, while the file
                 ' template uses "|".
                 strFolder = GetFileName(MiningProps.FolderString, mytreeNode.Tag, DocTypeProps.BarDelimiter, "", myDocs(b + 1).AllRegexData)
                 strFolder = ReplaceSpecialCharacters(strFolder, True)
-                strFolder = Replace(strFolder, "%doc", b.ToString.ToString)
-                strFolder = Replace(strFolder, "%split", b.ToString.ToString)
+                strFolder = Replace(strFolder, "%doc", b.ToString)
+                strFolder = Replace(strFolder, "%split", b.ToString)
                 strFolder = RemoveRelativeSegments(strFolder)
 
                 If strFolder <> "" Then

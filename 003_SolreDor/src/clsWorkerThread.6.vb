@@ -31,7 +31,6 @@ Partial Public Class clsWorkerThread
     Private Function ReleaseFile(ByRef inDoc As BatchItems, ByVal infile As String, ByRef outDestPath As String, ByVal strBarcodes As String, ByVal strTextmined As String, Optional ByVal pageNum As Integer = 1) As Boolean
         Dim suid As String = inDoc.GUIID
         Try
-            Dim destFoldership As String = ""
             Dim folderStr As String = ""
 
 

@@ -25,8 +25,7 @@ Partial Public Class clsWorkerThread
                     ImSource(intC) = "*"c
                 End If
             Next
-            Dim SMod As String = New String(ImSource)
-            Return SMod
+            Return New String(ImSource)
 
         Catch ex As Exception
             Return InSource

@@ -496,7 +496,6 @@ Partial Public Class frmMain
                 End If
                 btnDocTypeSaveProfile.Text = "Update DocType"
                 TabControlSettings.SelectedTab = TabSettingsMining
-                Dim zzz As String = ""
             ElseIf AdvTreeDocTypes.SelectedNode.DataKeyString.ToLower.Contains("document") Then
             End If
         Catch ex As Exception

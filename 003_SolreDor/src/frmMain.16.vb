@@ -508,7 +508,7 @@ Partial Public Class frmMain
             For Each selctl In PanelIndexFile.Controls
                 If TypeOf selctl Is TextBox Then
                     If selctl.Tag = "Title" Then
-                        If CStr(selctl.Text) = "" Then
+                        If selctl.Text = "" Then
                             popupWarning("Please enter a value in the Title Field")
                             Exit Sub
 

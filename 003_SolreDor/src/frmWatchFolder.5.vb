@@ -282,7 +282,7 @@ Partial Public Class frmWatchFolder
 
                             ' Barcodes are read across pages 1 to numpages, but only page 1's
                             ' value, type and confidence are used below.
-                            Dim rvl As Integer = IRServices.ReadBarcodes(SDSImagepath, 1, numpages)
+                            IRServices.ReadBarcodes(SDSImagepath, 1, numpages)
 
                             ' This variable carries the barcode confidence; the QA details below
                             ' report it as "Barcode Confidence".

@@ -49,11 +49,10 @@ Partial Public Class frmMain
                     intImageRenderDPIHorizontallyx = CInt(_gdPictureImaging.GetHorizontalResolution(mvarrenderpage))
                     intImageRenderDPIVerticallyy = CInt(_gdPictureImaging.GetVerticalResolution(mvarrenderpage))
                     Dim whitelist As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
-                    Dim anchorText As String = ""
                     ' The anchor ROI is set before GDOcrClipboard is called, and that call reads
                     ' the anchor area.
                     IRServices.GDSetOCRROI(MiningProps.AnchorROI.X, MiningProps.AnchorROI.Y, MiningProps.AnchorROI.Width, MiningProps.AnchorROI.Height)
-                    anchorText = IRServices.GDOcrClipboard("", mvarrenderpage, intAnchorOcrX, intAnchorOcrY, whitelist)
+                    IRServices.GDOcrClipboard("", mvarrenderpage, intAnchorOcrX, intAnchorOcrY, whitelist)
 
                 End If
 
