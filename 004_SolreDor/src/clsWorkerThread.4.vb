@@ -23,7 +23,7 @@ Partial Public Class clsWorkerThread
         Dim ImageFilePath As String
         Dim gdPicture As GdPicture14.GdPictureImaging
         Dim addImage As Integer
-        Dim blackPercentage, whitePercentage, ImageSize As Single
+        Dim blackCount, whiteCount, BlankRatio As Single
         Dim compressType As GdPicture14.TiffCompression
         Try
 
@@ -166,27 +166,27 @@ Partial Public Class clsWorkerThread
                                     'coonvert to b&w base on adaptive binarization threshold
                                     thisObject = gdPicture.CreateClonedGdPictureImage(object_PDFImage)
                                     gdPicture.ConvertTo1BppSauvola(thisObject, 0.35)
-                                    whitePercentage = gdPicture.CountColor(thisObject, Color.White)
-                                    blackPercentage = gdPicture.CountColor(thisObject, Color.Black)
+                                    whiteCount = gdPicture.CountColor(thisObject, Color.White)
+                                    blackCount = gdPicture.CountColor(thisObject, Color.Black)
                                 Else
                                     'get count of black pixels vs count of white pixels on page
-                                    whitePercentage = gdPicture.CountColor(object_PDFImage, Color.White)
-                                    blackPercentage = gdPicture.CountColor(object_PDFImage, Color.Black)
+                                    whiteCount = gdPicture.CountColor(object_PDFImage, Color.White)
+                                    blackCount = gdPicture.CountColor(object_PDFImage, Color.Black)
                                 End If
 
                                 'compare count of black pixels to count of white pixels
-                                If blackPercentage <= 0 Then
-                                    blackPercentage = 1
+                                If blackCount <= 0 Then
+                                    blackCount = 1
                                 End If
 
                                 ' The blank ratio is (white - black) / white. For example, 950,000
                                 ' white and 50,000 black pixels give 0.947. A page with no black
                                 ' pixels counts black as 1, so 1,000,000 white pixels give
                                 ' 0.999999. Pages not checked for blankness get exactly 1.
-                                ImageSize = (whitePercentage - blackPercentage) / whitePercentage
+                                BlankRatio = (whiteCount - blackCount) / whiteCount
 
 
-                                threadPages(thisPage).BlankRatio = ImageSize
+                                threadPages(thisPage).BlankRatio = BlankRatio
                             Else
                                 threadPages(thisPage).BlankRatio = 1
                             End If
@@ -285,7 +285,7 @@ BailOut:
         Dim ImageFilePath As String
         Dim gdPicture As GdPicture14.GdPictureImaging
         Dim addImage As Integer
-        Dim blackPercentage, whitePercentage, ImageSize As Single
+        Dim blackCount, whiteCount, BlankRatio As Single
         Dim compressType As GdPicture14.TiffCompression
         Try
 
@@ -378,21 +378,21 @@ BailOut:
                                 'convert to b&w based on adaptive binarization threshold
                                 blankObject = gdPicture.CreateClonedGdPictureImage(thisObject)
                                 gdPicture.ConvertTo1BppSauvola(blankObject, 0.35)
-                                whitePercentage = gdPicture.CountColor(blankObject, Color.White)
-                                blackPercentage = gdPicture.CountColor(blankObject, Color.Black)
+                                whiteCount = gdPicture.CountColor(blankObject, Color.White)
+                                blackCount = gdPicture.CountColor(blankObject, Color.Black)
                             Else
                                 'get count of black pixels vs count of white pixels on page
-                                whitePercentage = gdPicture.CountColor(thisObject, Color.White)
-                                blackPercentage = gdPicture.CountColor(thisObject, Color.Black)
+                                whiteCount = gdPicture.CountColor(thisObject, Color.White)
+                                blackCount = gdPicture.CountColor(thisObject, Color.Black)
                             End If
 
                             'compare count of black pixels to count of white pixels
-                            If blackPercentage <= 0 Then
-                                blackPercentage = 1
+                            If blackCount <= 0 Then
+                                blackCount = 1
                             End If
-                            ImageSize = (whitePercentage - blackPercentage) / whitePercentage
+                            BlankRatio = (whiteCount - blackCount) / whiteCount
 
-                            threadPages(thisPage).BlankRatio = ImageSize
+                            threadPages(thisPage).BlankRatio = BlankRatio
                         Else
                             threadPages(thisPage).BlankRatio = 1
                         End If
