@@ -371,16 +371,16 @@ Module ModCCP
                 ' RemoveRelativeSegments then drops empty and dot-only segments.
                 OutFile = ReplaceSpecialCharacters(OutFile, True)
                 ' %doc and %split take the zero-based node index here, so the first split is 0.
-                OutFile = Replace(OutFile, "%doc", b.ToString.ToString)
-                OutFile = Replace(OutFile, "%split", b.ToString.ToString)
+                OutFile = Replace(OutFile, "%doc", b.ToString)
+                OutFile = Replace(OutFile, "%split", b.ToString)
                 OutFile = RemoveRelativeSegments(OutFile)
 
                 ' The folder template splits barcodes on DocTypeProps.BarDelimiter, while the file
                 ' template uses "|".
                 strFolder = GetFileName(MiningProps.FolderString, mytreeNode.Tag, DocTypeProps.BarDelimiter, "", myDocs(b + 1).AllRegexData)
                 strFolder = ReplaceSpecialCharacters(strFolder, True)
-                strFolder = Replace(strFolder, "%doc", b.ToString.ToString)
-                strFolder = Replace(strFolder, "%split", b.ToString.ToString)
+                strFolder = Replace(strFolder, "%doc", b.ToString)
+                strFolder = Replace(strFolder, "%split", b.ToString)
                 strFolder = RemoveRelativeSegments(strFolder)
 
                 If strFolder <> "" Then
@@ -819,8 +819,8 @@ Module ModCCP
         Dim docFile As String = ""
         Dim directory As String = ""
         Dim status As GdPictureStatus
-        Dim oparegoto As Boolean
-        Dim launchness As PdfActionLaunchOperation = Nothing
+        Dim NewWindow As Boolean
+        Dim LaunchOperation As PdfActionLaunchOperation = Nothing
         Dim intPage As Integer = -1
 
         strbmark = inPDF.GetBookmarkTitle(InID)
@@ -853,9 +853,9 @@ Module ModCCP
                     outpdf.SetBookmarkAction(newbmID, myID)
                 End If
             Case 3
-                status = inPDF.GetActionLaunchDestination(bmID, appFile, docFile, directory, launchness, oparegoto)
+                status = inPDF.GetActionLaunchDestination(bmID, appFile, docFile, directory, LaunchOperation, NewWindow)
                 If (status = GdPictureStatus.OK) Then
-                    myID = outpdf.NewActionLaunch(appFile, docFile, directory, launchness, oparegoto)
+                    myID = outpdf.NewActionLaunch(appFile, docFile, directory, LaunchOperation, NewWindow)
                     newbmID = outpdf.NewBookmark(inRoot, strbmark)
                     outpdf.SetBookmarkAction(newbmID, myID)
                 End If

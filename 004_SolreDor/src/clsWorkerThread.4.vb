@@ -23,7 +23,7 @@ Partial Public Class clsWorkerThread
         Dim ImageFilePath As String
         Dim gdPicture As GdPicture14.GdPictureImaging
         Dim addImage As Integer
-        Dim blackPercentage, whitePercentage, ImageSize As Single
+        Dim blackCount, whiteCount, BlankRatio As Single
         Dim compressType As GdPicture14.TiffCompression
         Try
 
@@ -123,7 +123,7 @@ Partial Public Class clsWorkerThread
                             End If
 
                             If DocTypePropsArray(_ThreadId).enhanceProps.AutoRotate Then
-                                Dim detectedlanguage As Integer = 0
+                                Dim itemOrientation As Integer = 0
                                 SetGDROIFull()
                                 ' Orientation detection reads only uppercase letters, digits and
                                 ' periods.
@@ -137,22 +137,22 @@ Partial Public Class clsWorkerThread
                                 _gdPictureOcr(_ThreadId).SetImage(_document(_ThreadId).ImageId)
 
                                 If _gdPictureOcr(_ThreadId).GetStat = GdPicture14.GdPictureStatus.OK Then
-                                    detectedlanguage = _gdPictureOcr(_ThreadId).GetOrientation()
+                                    itemOrientation = _gdPictureOcr(_ThreadId).GetOrientation()
                                 End If
                                 ' Each detected angle is undone with the complementary clockwise
                                 ' turn, so 90 and 270 swap. The detected angle, or 0 when the OCR
                                 ' status is not OK, is stored for the page.
-                                If detectedlanguage = 90 Then
+                                If itemOrientation = 90 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate270FlipNone)
                                     NotifyStatus("   Rotated page " & thisPage.ToString & " 90 degrees")
-                                ElseIf detectedlanguage = 180 Then
+                                ElseIf itemOrientation = 180 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate180FlipNone)
                                     NotifyStatus("   Rotated page " & thisPage.ToString & " 180 degrees")
-                                ElseIf detectedlanguage = 270 Then
+                                ElseIf itemOrientation = 270 Then
                                     GDImaging.Rotate(object_PDFImage, RotateFlipType.Rotate90FlipNone)
                                     NotifyStatus("   Rotated Page " & thisPage.ToString & " 270 degrees")
                                 End If
-                                threadPages(thisPage).RotationAngle = detectedlanguage
+                                threadPages(thisPage).RotationAngle = itemOrientation
                                 _document(_ThreadId).DiscardOcrResult()
                                 _document(_ThreadId).Close()
                             Else
@@ -166,27 +166,27 @@ Partial Public Class clsWorkerThread
                                     'coonvert to b&w base on adaptive binarization threshold
                                     thisObject = gdPicture.CreateClonedGdPictureImage(object_PDFImage)
                                     gdPicture.ConvertTo1BppSauvola(thisObject, 0.35)
-                                    whitePercentage = gdPicture.CountColor(thisObject, Color.White)
-                                    blackPercentage = gdPicture.CountColor(thisObject, Color.Black)
+                                    whiteCount = gdPicture.CountColor(thisObject, Color.White)
+                                    blackCount = gdPicture.CountColor(thisObject, Color.Black)
                                 Else
                                     'get count of black pixels vs count of white pixels on page
-                                    whitePercentage = gdPicture.CountColor(object_PDFImage, Color.White)
-                                    blackPercentage = gdPicture.CountColor(object_PDFImage, Color.Black)
+                                    whiteCount = gdPicture.CountColor(object_PDFImage, Color.White)
+                                    blackCount = gdPicture.CountColor(object_PDFImage, Color.Black)
                                 End If
 
                                 'compare count of black pixels to count of white pixels
-                                If blackPercentage <= 0 Then
-                                    blackPercentage = 1
+                                If blackCount <= 0 Then
+                                    blackCount = 1
                                 End If
 
                                 ' The blank ratio is (white - black) / white. For example, 950,000
                                 ' white and 50,000 black pixels give 0.947. A page with no black
                                 ' pixels counts black as 1, so 1,000,000 white pixels give
                                 ' 0.999999. Pages not checked for blankness get exactly 1.
-                                ImageSize = (whitePercentage - blackPercentage) / whitePercentage
+                                BlankRatio = (whiteCount - blackCount) / whiteCount
 
 
-                                threadPages(thisPage).BlankRatio = ImageSize
+                                threadPages(thisPage).BlankRatio = BlankRatio
                             Else
                                 threadPages(thisPage).BlankRatio = 1
                             End If
@@ -285,7 +285,7 @@ BailOut:
         Dim ImageFilePath As String
         Dim gdPicture As GdPicture14.GdPictureImaging
         Dim addImage As Integer
-        Dim blackPercentage, whitePercentage, ImageSize As Single
+        Dim blackCount, whiteCount, BlankRatio As Single
         Dim compressType As GdPicture14.TiffCompression
         Try
 
@@ -345,7 +345,7 @@ BailOut:
                         ' Here OCR reads the working page itself rather than a clone, so the
                         ' rotation lands on the same image that was analysed.
                         If DocTypePropsArray(_ThreadId).enhanceProps.AutoRotate Then
-                            Dim detectedlanguage As Integer = 0
+                            Dim itemOrientation As Integer = 0
                             SetGDROIFull()
                             SetOcrParameters("ABCDEFGHIJKLMNOPQRSTUVWXYZ1234567890.")
                             Dim w As Integer = GDImaging.GetWidth(thisObject)
@@ -355,19 +355,19 @@ BailOut:
                             _gdPictureOcr(_ThreadId).SetImage(_document(_ThreadId).ImageId)
 
                             If _gdPictureOcr(_ThreadId).GetStat = GdPicture14.GdPictureStatus.OK Then
-                                detectedlanguage = _gdPictureOcr(_ThreadId).GetOrientation()
+                                itemOrientation = _gdPictureOcr(_ThreadId).GetOrientation()
                             End If
-                            If detectedlanguage = 90 Then
+                            If itemOrientation = 90 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate270FlipNone)
                                 NotifyStatus("   Rotated page " & thisPage.ToString & " 90 degrees")
-                            ElseIf detectedlanguage = 180 Then
+                            ElseIf itemOrientation = 180 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate180FlipNone)
                                 NotifyStatus("   Rotated page " & thisPage.ToString & " 180 degrees")
-                            ElseIf detectedlanguage = 270 Then
+                            ElseIf itemOrientation = 270 Then
                                 GDImaging.Rotate(thisObject, RotateFlipType.Rotate90FlipNone)
                                 NotifyStatus("   Rotated Page " & thisPage.ToString & " 270 degrees")
                             End If
-                            threadPages(thisPage).RotationAngle = detectedlanguage
+                            threadPages(thisPage).RotationAngle = itemOrientation
                             _document(_ThreadId).DiscardOcrResult()
                             _document(_ThreadId).Close()
                         Else
@@ -378,21 +378,21 @@ BailOut:
                                 'convert to b&w based on adaptive binarization threshold
                                 blankObject = gdPicture.CreateClonedGdPictureImage(thisObject)
                                 gdPicture.ConvertTo1BppSauvola(blankObject, 0.35)
-                                whitePercentage = gdPicture.CountColor(blankObject, Color.White)
-                                blackPercentage = gdPicture.CountColor(blankObject, Color.Black)
+                                whiteCount = gdPicture.CountColor(blankObject, Color.White)
+                                blackCount = gdPicture.CountColor(blankObject, Color.Black)
                             Else
                                 'get count of black pixels vs count of white pixels on page
-                                whitePercentage = gdPicture.CountColor(thisObject, Color.White)
-                                blackPercentage = gdPicture.CountColor(thisObject, Color.Black)
+                                whiteCount = gdPicture.CountColor(thisObject, Color.White)
+                                blackCount = gdPicture.CountColor(thisObject, Color.Black)
                             End If
 
                             'compare count of black pixels to count of white pixels
-                            If blackPercentage <= 0 Then
-                                blackPercentage = 1
+                            If blackCount <= 0 Then
+                                blackCount = 1
                             End If
-                            ImageSize = (whitePercentage - blackPercentage) / whitePercentage
+                            BlankRatio = (whiteCount - blackCount) / whiteCount
 
-                            threadPages(thisPage).BlankRatio = ImageSize
+                            threadPages(thisPage).BlankRatio = BlankRatio
                         Else
                             threadPages(thisPage).BlankRatio = 1
                         End If
