@@ -5,7 +5,7 @@ Imports SolreDor.ModDB
 Imports SolreDor.ModuleStartUp
 
 ''' <summary>
-''' The batch jobs of issue 14, from the main window: profile save, Start watching, the manual batch,
+''' The batch jobs, from the main window: profile save, Start watching, the manual batch,
 ''' profile import, profile reopen, the QA queue and the cloud source.
 ''' </summary>
 Public Class BatchJobTests

@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports SolreDor
 
 ''' <summary>
-''' The composer's document jobs in the main window (issue 15), used as a user does: files picked in
+''' The composer's document jobs in the main window, used as a user does: files picked in
 ''' the open and folder dialogs, a drag on the viewer, the search, split and scan buttons.
 ''' </summary>
 Public Class ComposerJobTests

@@ -4,7 +4,7 @@ Imports SolreDor.ModDB
 Imports SolreDor.ModuleStartUp
 
 ''' <summary>
-''' The settings DB jobs of issue 6, driven from the main window: a doc-type profile is created and
+''' The settings DB jobs, driven from the main window: a doc-type profile is created and
 ''' deleted; a search filter is saved and listed.
 ''' </summary>
 Public Class DbJobTests

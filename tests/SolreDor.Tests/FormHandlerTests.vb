@@ -5,7 +5,7 @@ Imports SolreDor.ModDB
 Imports SolreDor.ModuleStartUp
 
 ''' <summary>
-''' The main window's controls, used as a user does, reach the program's handlers (issues 3 and 9).
+''' The main window's controls, used as a user does, reach the program's handlers.
 ''' </summary>
 Public Class FormHandlerTests
     <Fact>

@@ -6,7 +6,7 @@ Imports SolreDor.ModDB
 Imports SolreDor.ModuleStartUp
 
 ''' <summary>
-''' Index profiles (issue 16): the profile editor's own OleDb calls reach the Jet stand-in, a saved
+''' Index profiles: the profile editor's own OleDb calls reach the Jet stand-in, a saved
 ''' profile is listed, documents are indexed with it and found by a search.
 ''' </summary>
 Public Class IndexProfileTests
