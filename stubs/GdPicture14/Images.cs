@@ -295,7 +295,7 @@ namespace GdPicture14
 
         public static void SaveJpeg(Bitmap b, string path, int quality)
         {
-            var ep = new EncoderParameters(1); ep.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Quality, (long)Math.Max(1, Math.Min(100, quality)));
+            var ep = new EncoderParameters(1); ep.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Quality, Math.Max(1, Math.Min(100, quality)));
             using (var rgb = new Bitmap(b)) rgb.Save(path, Codec("image/jpeg"), ep);
         }
 

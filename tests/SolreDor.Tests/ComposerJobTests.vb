@@ -193,12 +193,12 @@ Public Class ComposerJobTests
                            Dim combo = CType(Field(f, "comboRegex"), ComboBox)
                            f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
                            combo.SelectedIndex = combo.FindStringExact("SSN")
-                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Field(f, "btnPatternSearch").PerformClick()
                            Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
                            Assert.Contains("123-45-6789", found)
                            Assert.Contains("987-65-4321", found)
                            f.lstSearchResults.Items.Clear()
-                           CType(Field(f, "btnPrivacyInspect"), Object).PerformClick()
+                           Field(f, "btnPrivacyInspect").PerformClick()
                            found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
                            Assert.Contains("123-45-6789", found)
                            Assert.Contains("987-65-4321", found)
@@ -230,10 +230,10 @@ Public Class ComposerJobTests
                            f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
                            combo.SelectedIndex = combo.FindStringExact("SSN")
                            CType(Field(f, "rbAllPages"), RadioButton).Checked = True
-                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Field(f, "btnPatternSearch").PerformClick()
                            Assert.Equal(2, f.lstSearchResults.Items.Count)
                            f.rbRedactWhite.Checked = True
-                           CType(Field(f, "btnPatternApprove"), Object).PerformClick()
+                           Field(f, "btnPatternApprove").PerformClick()
                            Dim text As String = PdfText(f.GDcurrentPDF)
                            Assert.DoesNotContain("123-45-6789", text)
                            Assert.DoesNotContain("987-65-4321", text)
@@ -270,7 +270,7 @@ Public Class ComposerJobTests
                            Next
                            f.RibbonTabPrivacy.PerformClick()
                            combo.SelectedIndex = combo.FindStringExact("SSN")
-                           CType(Field(f, "btnPatternSearch"), Object).PerformClick()
+                           Field(f, "btnPatternSearch").PerformClick()
                            Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
                            Assert.Contains("123-45-6789", found)
                            Assert.Contains("987-65-4321", found)

@@ -32,7 +32,7 @@ Public Class FormHandlerTests
                       f.rbOCRUseDocuFi.Checked = True
                       Assert.Equal("docufi", OCRSettings.OCRMode)
                       f.comboPDFEncryption.SelectedIndex = 1
-                      Assert.Equal(1, CInt(PDFSettings.PDFEncryptType))
+                      Assert.Equal(1, PDFSettings.PDFEncryptType)
                       f.txtDocTypeDestFolder.Text = "/tmp/released"
                       Assert.Equal("/tmp/released", MiningProps.DestinationFolder)
                   End Using
