@@ -52,9 +52,9 @@ namespace CloudStorage.Tests {
       TlsSession tls = NewSession();
       InitialPacket initial = new InitialPacket();
       initial.J(1);
-      ((LongHeaderPacket)initial).C(new byte[0]);
+      initial.C(new byte[0]);
       initial.q(Dcid);
-      ((QuicPacket)initial).C(2L);
+      initial.C(2L);
       byte[] hello = new byte[241];
       new Random(1).NextBytes(hello);
       initial.l(new CryptoFrame2(0L, hello));
