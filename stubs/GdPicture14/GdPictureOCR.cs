@@ -20,9 +20,9 @@ namespace GdPicture14
         {
             string key = Dir(folder) ? folder : ""; List<string> have;
             lock (known) if (!known.TryGetValue(key, out have))
-                known[key] = have = Tools.Run("tesseract", "--list-langs" + (key.Length > 0 ? " --tessdata-dir " + Tools.Q(folder) : ""), out _).Split('\n').Select(s => s.Trim()).ToList();
+                known[key] = have = Tools.Run("tesseract", "--list-langs" + (key.Length > 0 ? " --tessdata-dir " + Tools.Quote(folder) : ""), out _).Split('\n').Select(s => s.Trim()).ToList();
             var use = (langs ?? "eng").Split('+').Where(have.Contains).ToList(); if (use.Count == 0) use.Add("eng");
-            return (Dir(folder) ? "--tessdata-dir " + Tools.Q(folder) + " " : "") + "-l " + string.Join("+", use);
+            return (Dir(folder) ? "--tessdata-dir " + Tools.Quote(folder) + " " : "") + "-l " + string.Join("+", use);
         }
         static bool Dir(string f) => !string.IsNullOrEmpty(f) && Directory.Exists(f) && Directory.GetFiles(f, "*.traineddata").Length > 0;
     }
@@ -75,10 +75,10 @@ namespace GdPicture14
             {
                 var png = Path.Combine(d, "i.png"); var off = Save(png);
                 string psm = OCRMode == OCRMode.OCRModeReadSingleWord ? "--psm 8 " : "--psm 3 ";
-                string wl = string.IsNullOrEmpty(CharacterSet) ? "" : "-c tessedit_char_whitelist=" + Tools.Q(CharacterSet) + " ";
+                string wl = string.IsNullOrEmpty(CharacterSet) ? "" : "-c tessedit_char_whitelist=" + Tools.Quote(CharacterSet) + " ";
                 string dict = LoadMainDictionary ? "" : "-c load_system_dawg=0 ";
                 dict += LoadFreqWordsDictionary ? "" : "-c load_freq_dawg=0 ";
-                var tsv = Tools.Run("tesseract", $"{Tools.Q(png)} - {Args()} {psm}{wl}{dict}tsv", out int code);
+                var tsv = Tools.Run("tesseract", $"{Tools.Quote(png)} - {Args()} {psm}{wl}{dict}tsv", out int code);
                 if (code != 0) { stat = GdPictureStatus.GenericError; return ""; }
                 var words = new List<Word>();
                 foreach (var line in tsv.Split('\n').Skip(1))
@@ -101,7 +101,7 @@ namespace GdPicture14
             try
             {
                 var png = Path.Combine(d, "i.png"); Save(png);
-                var o = Tools.Run("tesseract", $"{Tools.Q(png)} - --psm 0 -l osd", out int code);
+                var o = Tools.Run("tesseract", $"{Tools.Quote(png)} - --psm 0 -l osd", out int code);
                 var m = Regex.Match(o, @"Rotate:\s*(\d+)");
                 stat = GdPictureStatus.OK; return m.Success ? (360 - int.Parse(m.Groups[1].Value)) % 360 : 0;
             }
@@ -109,12 +109,12 @@ namespace GdPicture14
             finally { try { Directory.Delete(d, true); } catch { } }
         }
 
-        List<Word> W(string id) { if (id != null && results.TryGetValue(id, out var w)) { stat = GdPictureStatus.OK; return w; } stat = GdPictureStatus.GenericError; return new List<Word>(); }
-        public float GetAverageWordConfidence(string id) { var w = W(id); return w.Count == 0 ? 0 : w.Average(x => x.Conf); }
+        List<Word> WordsOf(string id) { if (id != null && results.TryGetValue(id, out var w)) { stat = GdPictureStatus.OK; return w; } stat = GdPictureStatus.GenericError; return new List<Word>(); }
+        public float GetAverageWordConfidence(string id) { var w = WordsOf(id); return w.Count == 0 ? 0 : w.Average(x => x.Conf); }
 
         // Groups (blocks, paragraphs, lines) with the union of their word boxes.
         List<(Rectangle box, List<Word> words)> Groups(string id, Func<Word, int> key) =>
-            W(id).GroupBy(key).Select(g => (g.Select(w => w.Box).Aggregate(Rectangle.Union), g.ToList())).ToList();
+            WordsOf(id).GroupBy(key).Select(g => (g.Select(w => w.Box).Aggregate(Rectangle.Union), g.ToList())).ToList();
         T At<T>(List<T> l, int i) { if (i >= 0 && i < l.Count) return l[i]; stat = GdPictureStatus.GenericError; return default(T); }
         Rectangle Box(string id, Func<Word, int> key, int i) => At(Groups(id, key), i).box;
 
@@ -136,17 +136,17 @@ namespace GdPicture14
         public int GetTextLineRight(string id, int i) => Box(id, w => w.Line, i).Right;
         public int GetTextLineBottom(string id, int i) => Box(id, w => w.Line, i).Bottom;
         public int GetTextLineWordCount(string id, int i) => At(Groups(id, w => w.Line), i).words?.Count ?? 0;
-        public int GetWordCount(string id) => W(id).Count;
-        public string GetWordValue(string id, int i) => At(W(id), i)?.Text ?? "";
-        public float GetWordConfidence(string id, int i) => At(W(id), i)?.Conf ?? 0;
-        public int GetWordLeft(string id, int i) => At(W(id), i)?.Box.Left ?? 0;
-        public int GetWordTop(string id, int i) => At(W(id), i)?.Box.Top ?? 0;
-        public int GetWordRight(string id, int i) => At(W(id), i)?.Box.Right ?? 0;
-        public int GetWordBottom(string id, int i) => At(W(id), i)?.Box.Bottom ?? 0;
-        public int GetWordCharacterCount(string id, int i) => At(W(id), i)?.Text.Length ?? 0;
+        public int GetWordCount(string id) => WordsOf(id).Count;
+        public string GetWordValue(string id, int i) => At(WordsOf(id), i)?.Text ?? "";
+        public float GetWordConfidence(string id, int i) => At(WordsOf(id), i)?.Conf ?? 0;
+        public int GetWordLeft(string id, int i) => At(WordsOf(id), i)?.Box.Left ?? 0;
+        public int GetWordTop(string id, int i) => At(WordsOf(id), i)?.Box.Top ?? 0;
+        public int GetWordRight(string id, int i) => At(WordsOf(id), i)?.Box.Right ?? 0;
+        public int GetWordBottom(string id, int i) => At(WordsOf(id), i)?.Box.Bottom ?? 0;
+        public int GetWordCharacterCount(string id, int i) => At(WordsOf(id), i)?.Text.Length ?? 0;
 
         // Characters: each word's box shared evenly among its letters.
-        List<(char c, Rectangle box)> Chars(string id) => W(id).SelectMany(w => w.Text.Select((ch, k) =>
+        List<(char c, Rectangle box)> Chars(string id) => WordsOf(id).SelectMany(w => w.Text.Select((ch, k) =>
             (ch, new Rectangle(w.Box.Left + w.Box.Width * k / w.Text.Length, w.Box.Top, Math.Max(1, w.Box.Width / w.Text.Length), w.Box.Height)))).ToList();
         public int GetCharacterCount(string id) => Chars(id).Count;
         public char GetCharacterValue(string id, int i) => At(Chars(id), i).c;

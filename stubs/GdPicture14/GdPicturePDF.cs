@@ -105,15 +105,15 @@ namespace GdPicture14
             try { var r = f(); stat = GdPictureStatus.OK; return r; } catch { stat = GdPictureStatus.GenericError; return def; }
         }
         PdfPage Page => doc.Pages[cur - 1];
-        double F => unit == PdfMeasurementUnit.PdfMeasurementUnitInch ? 72 : unit == PdfMeasurementUnit.PdfMeasurementUnitCentimeter ? 72 / 2.54 : 1;
+        double PointsPerUnit => unit == PdfMeasurementUnit.PdfMeasurementUnitInch ? 72 : unit == PdfMeasurementUnit.PdfMeasurementUnitCentimeter ? 72 / 2.54 : 1;
         // Rectangle in the current unit/origin to top-left points.
-        XRect R(double x, double y, double w, double h) { double f = F; return new XRect(x * f, topLeft ? y * f : Page.Height.Point - y * f - h * f, w * f, h * f); }
-        XPoint P(double x, double y) { double f = F; return new XPoint(x * f, topLeft ? y * f : Page.Height.Point - y * f); }
-        XGraphics G() => XGraphics.FromPdfPage(Page, XGraphicsPdfPageOptions.Append);
-        static XColor C(Color c, int alpha) => XColor.FromArgb(Math.Max(0, Math.Min(255, alpha)), c.R, c.G, c.B);
+        XRect ToPageRect(double x, double y, double w, double h) { double f = PointsPerUnit; return new XRect(x * f, topLeft ? y * f : Page.Height.Point - y * f - h * f, w * f, h * f); }
+        XPoint ToPagePoint(double x, double y) { double f = PointsPerUnit; return new XPoint(x * f, topLeft ? y * f : Page.Height.Point - y * f); }
+        XGraphics PageGraphics() => XGraphics.FromPdfPage(Page, XGraphicsPdfPageOptions.Append);
+        static XColor ToXColor(Color c, int alpha) => XColor.FromArgb(Math.Max(0, Math.Min(255, alpha)), c.R, c.G, c.B);
 
         // The document as a file for the poppler programs (written again after each change).
-        internal string File_()
+        internal string SnapshotFile()
         {
             if (snapshot != null && snapVersion == version && File.Exists(snapshot)) return snapshot;
             if (snapshot == null) snapshot = Path.Combine(Path.GetTempPath(), "gdpic-" + Guid.NewGuid().ToString("N") + ".pdf");
@@ -127,7 +127,7 @@ namespace GdPicture14
         PdfDocument importDoc; int importVersion = -1;
         PdfDocument ImportDoc()
         {
-            var f = File_(); if (importDoc != null && importVersion == version) return importDoc;
+            var f = SnapshotFile(); if (importDoc != null && importVersion == version) return importDoc;
             importDoc = PdfReader.Open(new MemoryStream(File.ReadAllBytes(f)), PdfDocumentOpenMode.Import); importVersion = version; return importDoc;
         }
         void Reset(PdfDocument d) { doc?.Dispose(); doc = d; cur = d.PageCount > 0 ? 1 : 0; version++; marks.Clear(); actions.Clear(); unit = PdfMeasurementUnit.PdfMeasurementUnitPoint; topLeft = false; }
@@ -173,11 +173,11 @@ namespace GdPicture14
             catch { return stat = GdPictureStatus.GenericError; }
         }
         public bool IsEncrypted() { stat = GdPictureStatus.OK; return locked != null; }
-        public GdPictureStatus SaveToFile(string path, bool includeHistory = false) => Do(() => { File.Copy(File_(), path, true); }, false);
+        public GdPictureStatus SaveToFile(string path, bool includeHistory = false) => Do(() => { File.Copy(SnapshotFile(), path, true); }, false);
         public GdPictureStatus SaveToFile(string path, PdfEncryption encryption, string userPassword, string ownerPassword, bool canPrint, bool canCopy, bool canModify,
             bool canAddNotes, bool canFillFields, bool canCopyAccess, bool canAssemble, bool canPrintFull) => Do(() =>
         {
-            if (encryption == PdfEncryption.PdfEncryptionNone) { File.Copy(File_(), path, true); return; }
+            if (encryption == PdfEncryption.PdfEncryptionNone) { File.Copy(SnapshotFile(), path, true); return; }
             using (var o = new PdfDocument())
             {
                 foreach (PdfPage p in ImportDoc().Pages) o.AddPage(p);
@@ -224,14 +224,14 @@ namespace GdPicture14
         public GdPictureStatus PrintDialog() => Do(() =>
         {
             using (var dlg = new System.Windows.Forms.PrintDialog()) if (dlg.ShowDialog() == System.Windows.Forms.DialogResult.OK)
-                Tools.Run("lp", "-d " + Tools.Q(dlg.PrinterSettings.PrinterName) + " " + Tools.Q(File_()), out _);
+                Tools.Run("lp", "-d " + Tools.Quote(dlg.PrinterSettings.PrinterName) + " " + Tools.Quote(SnapshotFile()), out _);
         }, false);
 
         // ---- pages ----
         public int GetPageCount() => Get(() => doc.PageCount);
         public int GetCurrentPage() => cur;
         public GdPictureStatus SelectPage(int page) => Do(() => { if (page < 1 || page > doc.PageCount) throw new ArgumentOutOfRangeException(); cur = page; }, false);
-        public GdPictureStatus NewPage(float width, float height) => Do(() => { var p = doc.AddPage(); p.Width = XUnit.FromPoint(width * F); p.Height = XUnit.FromPoint(height * F); cur = doc.PageCount; });
+        public GdPictureStatus NewPage(float width, float height) => Do(() => { var p = doc.AddPage(); p.Width = XUnit.FromPoint(width * PointsPerUnit); p.Height = XUnit.FromPoint(height * PointsPerUnit); cur = doc.PageCount; });
         public GdPictureStatus DeletePage(int page) => Do(() => { doc.Pages.RemoveAt(page - 1); cur = Math.Min(Math.Max(cur, 1), doc.PageCount); });
         public GdPictureStatus MovePage(int page, int destination) => Do(() => doc.Pages.MovePage(page - 1, destination - 1));
         public GdPictureStatus SwapPages(int page1, int page2) => Do(() =>
@@ -245,8 +245,8 @@ namespace GdPicture14
             doc.AddPage(source.ImportDoc().Pages[page - 1]);
             cur = doc.PageCount;
         });
-        public float GetPageWidth() => Get(() => (float)(Page.Width.Point / F));
-        public float GetPageHeight() => Get(() => (float)(Page.Height.Point / F));
+        public float GetPageWidth() => Get(() => (float)(Page.Width.Point / PointsPerUnit));
+        public float GetPageHeight() => Get(() => (float)(Page.Height.Point / PointsPerUnit));
         public GdPictureStatus SetMeasurementUnit(PdfMeasurementUnit u) { unit = u; return stat = GdPictureStatus.OK; }
         public GdPictureStatus SetOrigin(PdfOrigin o) { topLeft = o == PdfOrigin.PdfOriginTopLeft; return stat = GdPictureStatus.OK; }
         // Private tags live in the page's dictionary, so they follow the page when it is moved or cloned.
@@ -270,16 +270,16 @@ namespace GdPicture14
         public string AddStandardFont(PdfStandardFont font) { stat = GdPictureStatus.OK; return "HelveticaBold"; }
         public GdPictureStatus DrawText(string fontName, float x, float y, string text) => Do(() =>
         {
-            using (var g = G()) g.DrawString(text ?? "", new XFont(fontName ?? "Arial", textSize, (fontName ?? "").Contains("Bold") ? XFontStyleEx.Bold : XFontStyleEx.Regular), new XSolidBrush(C(fill, fillAlpha)), P(x, y));
+            using (var g = PageGraphics()) g.DrawString(text ?? "", new XFont(fontName ?? "Arial", textSize, (fontName ?? "").Contains("Bold") ? XFontStyleEx.Bold : XFontStyleEx.Regular), new XSolidBrush(ToXColor(fill, fillAlpha)), ToPagePoint(x, y));
         });
-        public GdPictureStatus DrawLine(float x1, float y1, float x2, float y2) => Do(() => { using (var g = G()) g.DrawLine(new XPen(C(line, lineAlpha), lineWidth * F), P(x1, y1), P(x2, y2)); });
+        public GdPictureStatus DrawLine(float x1, float y1, float x2, float y2) => Do(() => { using (var g = PageGraphics()) g.DrawLine(new XPen(ToXColor(line, lineAlpha), lineWidth * PointsPerUnit), ToPagePoint(x1, y1), ToPagePoint(x2, y2)); });
         public GdPictureStatus DrawRectangle(float left, float top, float width, float height, bool fillIt, bool stroke) => Do(() =>
         {
-            var r = R(left, top, width, height);
-            using (var g = G())
+            var r = ToPageRect(left, top, width, height);
+            using (var g = PageGraphics())
             {
-                if (fillIt) g.DrawRectangle(new XSolidBrush(C(fill, fillAlpha)), r);
-                if (stroke) g.DrawRectangle(new XPen(C(line, lineAlpha), lineWidth * F), r);
+                if (fillIt) g.DrawRectangle(new XSolidBrush(ToXColor(fill, fillAlpha)), r);
+                if (stroke) g.DrawRectangle(new XPen(ToXColor(line, lineAlpha), lineWidth * PointsPerUnit), r);
             }
         });
         // Adds a new page sized to the image and draws it.
@@ -294,7 +294,7 @@ namespace GdPicture14
         {
             var fmt = (int)type == 10 ? ZXing.BarcodeFormat.CODE_39 : ZXing.BarcodeFormat.CODE_128;
             var w = new ZXing.BarcodeWriter { Format = fmt, Options = new ZXing.Common.EncodingOptions { Width = 600, Height = 150, Margin = 4, PureBarcode = true } };
-            DrawBarcode(w.Write(data), color, R(left, top, width, height));
+            DrawBarcode(w.Write(data), color, ToPageRect(left, top, width, height));
         });
         // The module size is in the current unit (0: 2 points).
         public GdPictureStatus DrawBarcodeQrCode(string data, BarcodeQREncodingMode mode, BarcodeQRErrorCorrectionLevel level, int version, int moduleSize, float left, float top, Color color) => Do(() =>
@@ -303,8 +303,8 @@ namespace GdPicture14
             if (version > 0) opt.QrVersion = version;
             var m = new ZXing.MultiFormatWriter().encode(data, ZXing.BarcodeFormat.QR_CODE, 0, 0, opt.Hints);
             var bmp = new ZXing.BarcodeWriter { Format = ZXing.BarcodeFormat.QR_CODE, Options = opt }.Write(m);
-            double size = m.Width * (moduleSize > 0 ? moduleSize : 2 / F);
-            DrawBarcode(bmp, color, R(left, top, size, size));
+            double size = m.Width * (moduleSize > 0 ? moduleSize : 2 / PointsPerUnit);
+            DrawBarcode(bmp, color, ToPageRect(left, top, size, size));
         });
         void DrawBarcode(Bitmap code, Color color, XRect r)
         {
@@ -313,12 +313,12 @@ namespace GdPicture14
                 var p = Img.Pixels(code); int c = color.ToArgb();
                 for (int i = 0; i < p.Length; i++) if ((p[i] & 0xFF) < 128) p[i] = c;
                 Img.Store(code, p);
-                using (var g = G()) { g.SmoothingMode = XSmoothingMode.None; g.DrawImage(Pdf.ToXImage(code), r); }
+                using (var g = PageGraphics()) { g.SmoothingMode = XSmoothingMode.None; g.DrawImage(Pdf.ToXImage(code), r); }
             }
         }
         public GdPictureStatus AddRedactionRegion(float left, float top, float width, float height, int r, int g, int b) => Do(() =>
         {
-            var t = Tags(Page); var rect = R(left, top, width, height); var v = t.Elements.GetString("/GdRedact");
+            var t = Tags(Page); var rect = ToPageRect(left, top, width, height); var v = t.Elements.GetString("/GdRedact");
             t.Elements.SetString("/GdRedact", (v.Length > 0 ? v + ";" : "") + string.Join(",", new[] { rect.X, rect.Y, rect.Width, rect.Height, r, g, b }.Select(n => n.ToString(CultureInfo.InvariantCulture))));
         });
         // Redaction: each page with regions is replaced by its rendered image with the regions painted over,
@@ -345,7 +345,7 @@ namespace GdPicture14
         // is gone from the page; a page that had text gets its text back by OCR of that image.
         internal void Flatten(int i, Action<Graphics, float> paint)
         {
-            var img = Tools.RenderPdf(File_(), i, 200)[0]; bool hadText = !string.IsNullOrWhiteSpace(Text(i, null));
+            var img = Tools.RenderPdf(SnapshotFile(), i, 200)[0]; bool hadText = !string.IsNullOrWhiteSpace(Text(i, null));
             var page = doc.Pages[i - 1]; var t = Tags(page);
             using (var g = Graphics.FromImage(img)) paint(g, 200);
             doc.Pages.RemoveAt(i - 1);
@@ -359,7 +359,7 @@ namespace GdPicture14
         {
             var a = new PdfSharp.Pdf.Annotations.PdfTextAnnotation();
             a.Elements.SetName("/Subtype", subtype);
-            var rc = R(l, t, w, h);
+            var rc = ToPageRect(l, t, w, h);
             a.Elements.SetRectangle("/Rect", new PdfRectangle(new XPoint(rc.X, Page.Height.Point - rc.Y - rc.Height), new XPoint(rc.X + rc.Width, Page.Height.Point - rc.Y)));
             a.Title = title ?? ""; a.Contents = contents ?? ""; a.Color = XColor.FromArgb(alpha > 1 ? alpha : 255, r, g, b);
             Page.Annotations.Add(a); return a;
@@ -370,7 +370,7 @@ namespace GdPicture14
             bool caption, float borderWidth, PdfAnnotationBorderStyle style, int dash, int a1, int alpha, int r, int g, int b) => Do(() =>
         {
             var an = Annot("/Line", Math.Min(x1, x2), Math.Min(y1, y2), Math.Abs(x2 - x1), Math.Abs(y2 - y1), title, contents, alpha, r, g, b);
-            var p1 = P(x1, y1); var p2 = P(x2, y2);
+            var p1 = ToPagePoint(x1, y1); var p2 = ToPagePoint(x2, y2);
             var l = new PdfArray(doc); foreach (var v in new[] { p1.X, Page.Height.Point - p1.Y, p2.X, Page.Height.Point - p2.Y }) l.Elements.Add(new PdfReal(v));
             an.Elements["/L"] = l;
         });
@@ -382,7 +382,7 @@ namespace GdPicture14
         {
             try
             {
-                var b = Tools.RenderPdf(File_(), cur, dpi).FirstOrDefault();
+                var b = Tools.RenderPdf(SnapshotFile(), cur, dpi).FirstOrDefault();
                 if (b == null) { stat = GdPictureStatus.GenericError; return 0; }
                 if (pageRotation != 0) b.RotateFlip(pageRotation == 90 ? RotateFlipType.Rotate90FlipNone : pageRotation == 180 ? RotateFlipType.Rotate180FlipNone : RotateFlipType.Rotate270FlipNone);
                 stat = GdPictureStatus.OK; return Img.Add(b, 24);
@@ -398,7 +398,7 @@ namespace GdPicture14
         // pdfimages -list rows of the current page: {width, height, x-ppi, y-ppi}.
         List<double[]> ImageList()
         {
-            var o = Tools.Run("pdfimages", $"-f {cur} -l {cur} -list {Tools.Q(File_())}", out _);
+            var o = Tools.Run("pdfimages", $"-f {cur} -l {cur} -list {Tools.Quote(SnapshotFile())}", out _);
             return o.Split('\n').Skip(2).Select(l => l.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries)).Where(c => c.Length > 13 && c[2] == "image")
                 .Select(c => new[] { double.Parse(c[3], CultureInfo.InvariantCulture), double.Parse(c[4], CultureInfo.InvariantCulture), double.Parse(c[12], CultureInfo.InvariantCulture), double.Parse(c[13], CultureInfo.InvariantCulture) }).ToList();
         }
@@ -413,7 +413,7 @@ namespace GdPicture14
         public GdPictureStatus GetPageImageSize(int index, ref float width, ref float height)
         {
             var l = Get(() => ImageList()); if (l == null || index < 0 || index >= l.Count) return stat = GdPictureStatus.GenericError;
-            width = (float)(l[index][0] * 72 / l[index][2] / F); height = (float)(l[index][1] * 72 / l[index][3] / F); return stat;
+            width = (float)(l[index][0] * 72 / l[index][2] / PointsPerUnit); height = (float)(l[index][1] * 72 / l[index][3] / PointsPerUnit); return stat;
         }
         // Placement of an image on the page from pdftohtml's XML (points, top-left), in the current unit.
         public GdPictureStatus GetPageImageCoordinates(int index, ref float top, ref float left, ref float width, ref float height, ref float rotation, ref float skew)
@@ -421,11 +421,11 @@ namespace GdPicture14
             var d = Tools.TempDir();
             try
             {
-                var o = Tools.Run("pdftohtml", $"-f {cur} -l {cur} -xml -zoom 1 -q {Tools.Q(File_())} {Tools.Q(Path.Combine(d, "x"))}", out _);
+                var o = Tools.Run("pdftohtml", $"-f {cur} -l {cur} -xml -zoom 1 -q {Tools.Quote(SnapshotFile())} {Tools.Quote(Path.Combine(d, "x"))}", out _);
                 var xml = File.ReadAllText(Directory.GetFiles(d, "*.xml")[0]);
                 var m = Regex.Matches(xml, "<image top=\"([-\\d.]+)\" left=\"([-\\d.]+)\" width=\"([-\\d.]+)\" height=\"([-\\d.]+)\"");
                 if (index < 0 || index >= m.Count) return stat = GdPictureStatus.GenericError;
-                Func<int, float> v = k => (float)(double.Parse(m[index].Groups[k].Value, CultureInfo.InvariantCulture) / F);
+                Func<int, float> v = k => (float)(double.Parse(m[index].Groups[k].Value, CultureInfo.InvariantCulture) / PointsPerUnit);
                 top = v(1); left = v(2); width = v(3); height = v(4); rotation = 0; skew = 0;
                 if (!topLeft) top = GetPageHeight() - top - height;
                 return stat = GdPictureStatus.OK;
@@ -439,7 +439,7 @@ namespace GdPicture14
             try
             {
                 var l = ImageList();
-                Tools.Run("pdfimages", $"-f {cur} -l {cur} -png {Tools.Q(File_())} {Tools.Q(Path.Combine(d, "i"))}", out _);
+                Tools.Run("pdfimages", $"-f {cur} -l {cur} -png {Tools.Quote(SnapshotFile())} {Tools.Quote(Path.Combine(d, "i"))}", out _);
                 var files = Directory.GetFiles(d, "*.png").OrderBy(f => f, StringComparer.Ordinal).ToList();
                 if (index < 1 || index > files.Count) { stat = GdPictureStatus.GenericError; return 0; }
                 var pages = Img.Load(files[index - 1]);
@@ -454,19 +454,19 @@ namespace GdPicture14
         internal string Text(int page, XRect? area)
         {
             string a = area == null ? "" : string.Format(CultureInfo.InvariantCulture, "-r 72 -x {0:0} -y {1:0} -W {2:0} -H {3:0} ", area.Value.X, area.Value.Y, Math.Ceiling(area.Value.Width), Math.Ceiling(area.Value.Height));
-            return Tools.Run("pdftotext", $"-f {page} -l {page} {a}-enc UTF-8 -layout {Tools.Q(File_())} -", out _).TrimEnd('\f', '\n', ' ');
+            return Tools.Run("pdftotext", $"-f {page} -l {page} {a}-enc UTF-8 -layout {Tools.Quote(SnapshotFile())} -", out _).TrimEnd('\f', '\n', ' ');
         }
         public string GetPageText() => Get(() => Text(cur, null), "");
         public bool PageHasText() => Get(() => !string.IsNullOrWhiteSpace(Text(cur, null)));
-        public string GetPageTextArea(float left, float top, float width, float height) => Get(() => Text(cur, R(left, top, width, height)), "");
+        public string GetPageTextArea(float left, float top, float width, float height) => Get(() => Text(cur, ToPageRect(left, top, width, height)), "");
         // Words of the current page with their boxes (points, top-left) from pdftotext -bbox.
         internal List<(string w, double x0, double y0, double x1, double y1)> Words(int page)
         {
-            var o = Tools.Run("pdftotext", $"-f {page} -l {page} -bbox -enc UTF-8 {Tools.Q(File_())} -", out _);
+            var o = Tools.Run("pdftotext", $"-f {page} -l {page} -bbox -enc UTF-8 {Tools.Quote(SnapshotFile())} -", out _);
             return Regex.Matches(o, "<word xMin=\"([\\d.]+)\" yMin=\"([\\d.]+)\" xMax=\"([\\d.]+)\" yMax=\"([\\d.]+)\">([^<]*)</word>").Cast<Match>()
-                .Select(m => (System.Net.WebUtility.HtmlDecode(m.Groups[5].Value), D(m, 1), D(m, 2), D(m, 3), D(m, 4))).ToList();
+                .Select(m => (System.Net.WebUtility.HtmlDecode(m.Groups[5].Value), GroupNumber(m, 1), GroupNumber(m, 2), GroupNumber(m, 3), GroupNumber(m, 4))).ToList();
         }
-        static double D(Match m, int g) => double.Parse(m.Groups[g].Value, CultureInfo.InvariantCulture);
+        static double GroupNumber(Match m, int g) => double.Parse(m.Groups[g].Value, CultureInfo.InvariantCulture);
         // Finds the n-th occurrence (1-based) of a run of words; box in points, top-left.
         internal static XRect? Find(List<(string w, double x0, double y0, double x1, double y1)> words, string text, int occurrence, bool caseSensitive, bool wholeWords)
         {
@@ -490,7 +490,7 @@ namespace GdPicture14
             if (doc == null || cur < 1) { stat = GdPictureStatus.GenericError; return false; }
             var r = Find(Words(cur), text, occurrence, caseSensitive, wholeWords); stat = GdPictureStatus.OK;
             if (r == null) return false;
-            double f = F; left = (float)(r.Value.X / f); width = (float)(r.Value.Width / f); height = (float)(r.Value.Height / f);
+            double f = PointsPerUnit; left = (float)(r.Value.X / f); width = (float)(r.Value.Width / f); height = (float)(r.Value.Height / f);
             top = (float)((topLeft ? r.Value.Y : Page.Height.Point - r.Value.Bottom) / f); return true;
         }
         public bool SearchText(string text, int occurrence, bool caseSensitive, bool wholeWords, bool regex, ref float left, ref float top, ref float width, ref float height) =>
@@ -504,7 +504,7 @@ namespace GdPicture14
             if (doc == null) return stat = GdPictureStatus.GenericError;
             var list = pages == "*" || string.IsNullOrEmpty(pages) ? Enumerable.Range(1, doc.PageCount).ToList()
                 : pages.Split(',', ';').SelectMany(s => { var a = s.Split('-'); int x = int.Parse(a[0]), y = a.Length > 1 ? int.Parse(a[1]) : x; return Enumerable.Range(x, y - x + 1); }).ToList();
-            var result = GdPictureStatus.OK; int done = 0; var d = Tools.TempDir(); File_();
+            var result = GdPictureStatus.OK; int done = 0; var d = Tools.TempDir(); SnapshotFile();
             try
             {
                 foreach (int pg in list)
@@ -513,7 +513,7 @@ namespace GdPicture14
                     var st = GdPictureStatus.OK;
                     try
                     {
-                        using (var b = Tools.RenderPdf(File_(), pg, dpi > 0 ? dpi : 200)[0]) TextLayer(b, pg, Ocr.TessArgs(language, resourceFolder), d);
+                        using (var b = Tools.RenderPdf(SnapshotFile(), pg, dpi > 0 ? dpi : 200)[0]) TextLayer(b, pg, Ocr.TessArgs(language, resourceFolder), d);
                     }
                     catch { st = result = GdPictureStatus.GenericError; }
                     done++; OcrPagesProgress?.Invoke(st, pg, done, list.Count, ref cancel); if (cancel) break;
@@ -527,7 +527,7 @@ namespace GdPicture14
         void TextLayer(Bitmap b, int pg, string tessArgs, string dir)
         {
             var png = Path.Combine(dir, "p.png"); b.Save(png, System.Drawing.Imaging.ImageFormat.Png);
-            var t = Path.Combine(dir, "t" + Guid.NewGuid().ToString("N")); Tools.Run("tesseract", $"{Tools.Q(png)} {Tools.Q(t)} {tessArgs} -c textonly_pdf=1 pdf", out int code);
+            var t = Path.Combine(dir, "t" + Guid.NewGuid().ToString("N")); Tools.Run("tesseract", $"{Tools.Quote(png)} {Tools.Quote(t)} {tessArgs} -c textonly_pdf=1 pdf", out int code);
             if (code != 0 || !File.Exists(t + ".pdf")) throw new IOException("tesseract failed");
             // tesseract stretches each word and its trailing space over the word's box, in a font of the line's height that ends at the
             // baseline (Descent -1): the space goes, so the word spans its box, and the font descends a quarter below the baseline,

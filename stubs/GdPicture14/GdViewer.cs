@@ -148,7 +148,7 @@ namespace GdPicture14
         {
             if (n < 1 || n > PageCount) return stat = GdPictureStatus.GenericError;
             Bitmap b = null;
-            if (Pdf != null) { Pdf.SelectPage(n); b = Tools.RenderPdf(Pdf.File_(), n, PdfDpi).FirstOrDefault(); shownVersion = Pdf.Version; }
+            if (Pdf != null) { Pdf.SelectPage(n); b = Tools.RenderPdf(Pdf.SnapshotFile(), n, PdfDpi).FirstOrDefault(); shownVersion = Pdf.Version; }
             else if (Img.Get(imageId) is GdImage g) { g.Current = n - 1; b = Img.Copy(g.Bmp, Img.Depth(g.Bmp)); }
             if (b == null) return stat = GdPictureStatus.GenericError;
             page?.Dispose(); page = b; bool changed = CurrentPage != n; CurrentPage = n;
@@ -177,7 +177,7 @@ namespace GdPicture14
         public GdPictureStatus SaveDocumentToJPEG(string path, int quality) { if (page == null) return stat = GdPictureStatus.GenericError; Img.SaveJpeg(page, path, quality); return stat = GdPictureStatus.OK; }
         public int GetPageThumbnail(int width, int height, int pageNo, Color back)
         {
-            Bitmap b = Pdf != null ? Tools.RenderPdf(Pdf.File_(), pageNo, Pdf.ThumbDpi(pageNo, width, height)).FirstOrDefault() : Img.Get(imageId) is GdImage g && pageNo >= 1 && pageNo <= g.Pages.Count ? g.Pages[pageNo - 1] : null;
+            Bitmap b = Pdf != null ? Tools.RenderPdf(Pdf.SnapshotFile(), pageNo, Pdf.ThumbDpi(pageNo, width, height)).FirstOrDefault() : Img.Get(imageId) is GdImage g && pageNo >= 1 && pageNo <= g.Pages.Count ? g.Pages[pageNo - 1] : null;
             if (b == null) { stat = GdPictureStatus.GenericError; return 0; }
             int id = Img.Add(Img.Copy(b, 24)); int t = new GdPictureImaging().CreateThumbnailHQ(id, width, height, back); Img.Release(id); return t;
         }

@@ -368,7 +368,7 @@ namespace GdPicture14
                 string o = p.StandardOutput.ReadToEnd(); p.WaitForExit(); code = p.ExitCode; err.Wait(); return o;
             }
         }
-        public static string Q(string s) => "\"" + s.Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"";
+        public static string Quote(string s) => "\"" + s.Replace("\\", "\\\\").Replace("\"", "\\\"") + "\"";
         public static string TempDir() { var d = Path.Combine(Path.GetTempPath(), "gdpic-" + Guid.NewGuid().ToString("N")); Directory.CreateDirectory(d); return d; }
 
         // Pages (1-based, 0 = all) of a PDF file rendered at dpi.
@@ -378,7 +378,7 @@ namespace GdPicture14
             try
             {
                 string range = page > 0 ? $"-f {page} -l {page} " : "";
-                Run("pdftoppm", $"{range}-r {dpi.ToString(System.Globalization.CultureInfo.InvariantCulture)} -png {Q(pdf)} {Q(Path.Combine(d, "p"))}", out _);
+                Run("pdftoppm", $"{range}-r {dpi.ToString(System.Globalization.CultureInfo.InvariantCulture)} -png {Quote(pdf)} {Quote(Path.Combine(d, "p"))}", out _);
                 foreach (var f in Directory.GetFiles(d, "p*.png").OrderBy(f => f.Length).ThenBy(f => f, StringComparer.Ordinal))
                     using (var im = Image.FromFile(f)) { var b = Img.Copy(im, 24); b.SetResolution(dpi, dpi); list.Add(b); }
             }

@@ -42,7 +42,7 @@ namespace GdPicture14
             if (pdf?.doc == null) return GdPictureStatus.GenericError;
             ClearAllItems();
             if (pdf.GetPageCount() == 0) return GdPictureStatus.OK;
-            foreach (var b in Tools.RenderPdf(pdf.File_(), 0, 36)) using (b) items.Add(new Item { Image = Thumb(b, size), Text = (items.Count + 1).ToString() });
+            foreach (var b in Tools.RenderPdf(pdf.SnapshotFile(), 0, 36)) using (b) items.Add(new Item { Image = Thumb(b, size), Text = (items.Count + 1).ToString() });
             Relayout(); return GdPictureStatus.OK;
         }
         public void ClearAllItems() { foreach (var i in items) i.Image?.Dispose(); items.Clear(); Relayout(); }
