@@ -547,13 +547,13 @@ namespace GdPicture14
         }
 
         // ---- bookmarks and actions (ids are 1-based indexes into lists) ----
-        int Mark(PdfOutline o)
+        int BookmarkId(PdfOutline o)
         {
             var path = new List<int>();
             for (var x = o; x != null; x = x.Parent) { var sib = x.Parent != null ? x.Parent.Outlines : doc.Outlines; for (int k = 0; k < sib.Count; k++) if (sib[k] == x) path.Insert(0, k); }
             int i = marks.FindIndex(m => m.SequenceEqual(path)); if (i < 0) { marks.Add(path.ToArray()); i = marks.Count - 1; } return i + 1;
         }
-        PdfOutline M(int id)
+        PdfOutline OutlineById(int id)
         {
             if (id < 1 || id > marks.Count) return null; PdfOutline o = null; var c = doc.Outlines;
             foreach (int k in marks[id - 1]) { if (k >= c.Count) return null; o = c[k]; c = o.Outlines; }
@@ -561,52 +561,52 @@ namespace GdPicture14
         }
         GdPictureStatus BmStat(bool ok) => stat = ok ? GdPictureStatus.OK : GdPictureStatus.InvalidBookmarkId;
         public int GetBookmarkCount() => Get(() => { int n = 0; void C(PdfOutlineCollection c) { foreach (PdfOutline o in c) { n++; C(o.Outlines); } } C(doc.Outlines); return n; });
-        public int GetBookmarkRootID() => Get(() => doc.Outlines.Count > 0 ? Mark(doc.Outlines[0]) : 0);
-        public int GetBookmarkFirstChildID(int id) { var o = M(id); BmStat(o != null && o.Outlines.Count > 0); return o != null && o.Outlines.Count > 0 ? Mark(o.Outlines[0]) : 0; }
-        public int GetBookmarkChildCount(int id) { var o = M(id); BmStat(o != null); return o?.Outlines.Count ?? 0; }
+        public int GetBookmarkRootID() => Get(() => doc.Outlines.Count > 0 ? BookmarkId(doc.Outlines[0]) : 0);
+        public int GetBookmarkFirstChildID(int id) { var o = OutlineById(id); BmStat(o != null && o.Outlines.Count > 0); return o != null && o.Outlines.Count > 0 ? BookmarkId(o.Outlines[0]) : 0; }
+        public int GetBookmarkChildCount(int id) { var o = OutlineById(id); BmStat(o != null); return o?.Outlines.Count ?? 0; }
         public int GetBookmarkNextID(int id)
         {
-            var o = M(id); if (o == null) { BmStat(false); return 0; }
+            var o = OutlineById(id); if (o == null) { BmStat(false); return 0; }
             var sib = o.Parent != null ? o.Parent.Outlines : doc.Outlines; int i = -1; for (int k = 0; k < sib.Count; k++) if (sib[k] == o) i = k;
-            BmStat(i >= 0 && i + 1 < sib.Count); return i >= 0 && i + 1 < sib.Count ? Mark(sib[i + 1]) : 0;
+            BmStat(i >= 0 && i + 1 < sib.Count); return i >= 0 && i + 1 < sib.Count ? BookmarkId(sib[i + 1]) : 0;
         }
-        public string GetBookmarkTitle(int id) { var o = M(id); BmStat(o != null); return o?.Title ?? ""; }
+        public string GetBookmarkTitle(int id) { var o = OutlineById(id); BmStat(o != null); return o?.Title ?? ""; }
         public int GetBookmarkActionID(int id)
         {
-            var o = M(id); if (o == null) { BmStat(false); return 0; }
+            var o = OutlineById(id); if (o == null) { BmStat(false); return 0; }
             stat = GdPictureStatus.OK;
             if (o.Elements.GetDictionary("/A") is PdfDictionary a)
             {
-                if (a.Elements.GetName("/S") == "/URI") return Act(5, a.Elements.GetString("/URI"));
-                if (a.Elements.GetName("/S") == "/Launch") { var f = a.Elements.GetDictionary("/F"); return Act(3, "", f?.Elements.GetString("/F") ?? a.Elements.GetString("/F"), "", 0, false); }
+                if (a.Elements.GetName("/S") == "/URI") return AddAction(5, a.Elements.GetString("/URI"));
+                if (a.Elements.GetName("/S") == "/Launch") { var f = a.Elements.GetDictionary("/F"); return AddAction(3, "", f?.Elements.GetString("/F") ?? a.Elements.GetString("/F"), "", 0, false); }
             }
             int page = o.DestinationPage == null ? 0 : doc.Pages.Cast<PdfPage>().ToList().IndexOf(o.DestinationPage) + 1;
-            return Act(0, o.Left.HasValue || o.Top.HasValue ? PdfDestinationType.PdfDestinationTypeXYZ : PdfDestinationType.PdfDestinationTypeFit, page, (float)(o.Left ?? 0), (float)(o.Top ?? 0), (float)(o.Zoom ?? 0), 0f, 0f);
+            return AddAction(0, o.Left.HasValue || o.Top.HasValue ? PdfDestinationType.PdfDestinationTypeXYZ : PdfDestinationType.PdfDestinationTypeFit, page, (float)(o.Left ?? 0), (float)(o.Top ?? 0), (float)(o.Zoom ?? 0), 0f, 0f);
         }
-        int Act(params object[] a) { actions.Add(a); return actions.Count; }
-        object[] A(int id) => id >= 1 && id <= actions.Count ? actions[id - 1] : null;
-        public PdfActionType GetActionType(int actionId) => (PdfActionType)((int?)A(actionId)?[0] ?? -1);
+        int AddAction(params object[] a) { actions.Add(a); return actions.Count; }
+        object[] ActionById(int id) => id >= 1 && id <= actions.Count ? actions[id - 1] : null;
+        public PdfActionType GetActionType(int actionId) => (PdfActionType)((int?)ActionById(actionId)?[0] ?? -1);
         public GdPictureStatus GetActionPageDestination(int actionId, ref PdfDestinationType type, ref int page, ref float a, ref float b, ref float c, ref float d, ref float e)
         {
-            var x = A(actionId); if (x == null || (int)x[0] != 0) return stat = GdPictureStatus.GenericError;
+            var x = ActionById(actionId); if (x == null || (int)x[0] != 0) return stat = GdPictureStatus.GenericError;
             type = (PdfDestinationType)x[1]; page = (int)x[2]; a = (float)x[3]; b = (float)x[4]; c = (float)x[5]; d = (float)x[6]; e = (float)x[7]; return stat = GdPictureStatus.OK;
         }
         public GdPictureStatus GetActionLaunchDestination(int actionId, ref string app, ref string file, ref string dir, ref PdfActionLaunchOperation op, ref bool newWindow)
         {
-            var x = A(actionId); if (x == null || (int)x[0] != 3) return stat = GdPictureStatus.GenericError;
+            var x = ActionById(actionId); if (x == null || (int)x[0] != 3) return stat = GdPictureStatus.GenericError;
             app = (string)x[1]; file = (string)x[2]; dir = (string)x[3]; op = (PdfActionLaunchOperation)(int)x[4]; newWindow = (bool)x[5]; return stat = GdPictureStatus.OK;
         }
-        public int NewActionGoTo(PdfDestinationType type, int page, float a, float b, float c, float d, float e) { stat = GdPictureStatus.OK; return Act(0, type, page, a, b, c, d, e); }
-        public int NewActionLaunch(string app, string file, string dir, PdfActionLaunchOperation op, bool newWindow) { stat = GdPictureStatus.OK; return Act(3, app, file, dir, (int)op, newWindow); }
-        public int NewActionURI(string uri, bool isMap) { stat = GdPictureStatus.OK; return Act(5, uri); }
+        public int NewActionGoTo(PdfDestinationType type, int page, float a, float b, float c, float d, float e) { stat = GdPictureStatus.OK; return AddAction(0, type, page, a, b, c, d, e); }
+        public int NewActionLaunch(string app, string file, string dir, PdfActionLaunchOperation op, bool newWindow) { stat = GdPictureStatus.OK; return AddAction(3, app, file, dir, (int)op, newWindow); }
+        public int NewActionURI(string uri, bool isMap) { stat = GdPictureStatus.OK; return AddAction(5, uri); }
         public int NewBookmark(int parentId, string title) => Get(() =>
         {
-            var parent = M(parentId); var o = new PdfOutline { Title = title ?? "" };
-            (parent != null ? parent.Outlines : doc.Outlines).Add(o); version++; return Mark(o);
+            var parent = OutlineById(parentId); var o = new PdfOutline { Title = title ?? "" };
+            (parent != null ? parent.Outlines : doc.Outlines).Add(o); version++; return BookmarkId(o);
         });
         public GdPictureStatus SetBookmarkAction(int bookmarkId, int actionId)
         {
-            var o = M(bookmarkId); var x = A(actionId); if (o == null || x == null) return stat = GdPictureStatus.InvalidBookmarkId;
+            var o = OutlineById(bookmarkId); var x = ActionById(actionId); if (o == null || x == null) return stat = GdPictureStatus.InvalidBookmarkId;
             return Do(() =>
             {
                 if ((int)x[0] == 0)
