@@ -5,7 +5,7 @@ Imports SolreDor.ModDB
 Imports SolreDor.ModuleStartUp
 
 ''' <summary>
-''' The main window's controls, used as a user does, reach the program's handlers (issues 3 and 9).
+''' The main window's controls, used as a user does, reach the program's handlers.
 ''' </summary>
 Public Class FormHandlerTests
     <Fact>
@@ -32,7 +32,7 @@ Public Class FormHandlerTests
                       f.rbOCRUseDocuFi.Checked = True
                       Assert.Equal("docufi", OCRSettings.OCRMode)
                       f.comboPDFEncryption.SelectedIndex = 1
-                      Assert.Equal(1, CInt(PDFSettings.PDFEncryptType))
+                      Assert.Equal(1, PDFSettings.PDFEncryptType)
                       f.txtDocTypeDestFolder.Text = "/tmp/released"
                       Assert.Equal("/tmp/released", MiningProps.DestinationFolder)
                   End Using
