@@ -3,7 +3,7 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
 // The async state machines that B2Api's launchers (B2Api.cs) start. Most run the readable body
-// of their call in B2Api.2-.7 (CopyFileStateMachine: CopyFileAsync, ...); the others read the B2 answers (account,
+// of their call in its other files (CopyFileStateMachine: CopyFileAsync, ...); the others read the B2 answers (account,
 // buckets, files, parts), list file versions and parts, get upload URLs and upload small and large files.
 namespace CloudStorage {
 	internal partial class B2Api {

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// B2Api's other half: the second names under which B2Api.2-.7 and BucketClient reach its
+	/// B2Api's other half: the second names under which its other files and BucketClient reach its
 	/// fields, settings and steps. The B2 settings behind them: cwk/cwj the ApplicationKeyId and ApplicationKey
 	/// (bucketName, bucketId), cxf the account's authorization token (lastError, cleared on a bad token), cwn/cwo the
 	/// DownloadAuthToken and DownloadURL, cwl the ContentType, s the ClientModifiedTime (sessionHeaders), cwf the

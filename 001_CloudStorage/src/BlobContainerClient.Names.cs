@@ -4,7 +4,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
   /// <summary>
-  /// BlobContainerClient's other half: the second names under which BlobContainerClient.2-.5 reach the
+  /// BlobContainerClient's other half: the second names under which its other files reach the
   /// fields and methods of BlobContainerClient.cs/.2 (clw the container, cmi the lease id, cmv the snapshot, cmo the
   /// previous snapshot, clx/clu the container/blob list markers, cmm the prefix, clt the list delimiter, cmy the
   /// other headers, m/O the blob/container lists, k the metadata, clm the block list, cls the blob data, cna the
@@ -262,7 +262,7 @@ namespace CloudStorage {
       return string.IsNullOrEmpty(setting) ? "" : setting.TrimEnd('/');
     }
 
-    // The calls and settings of the public Azureblob component that BlobContainerClient.2-.5 do not hold.
+    // The calls and settings of the public Azureblob component that its other files do not hold.
     internal string GetContainerMarker() { return resourceName.GetText(); }
     internal void SetContainerMarker(string value) { resourceName.Set(value); }
     internal string GetLeaseId() { return leaseId.GetText(); }

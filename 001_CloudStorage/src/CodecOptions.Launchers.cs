@@ -2,8 +2,8 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// Launchers of the async machines of CodecOptions.7.cs: the async steps of
-	// CodecOptions.3.cs start them.
+	// Launchers of the async machines of CodecOptions.EncoderMachines.cs: the async steps of
+	// CodecOptions.ByteEncodings.cs start them.
 	internal sealed partial class CodecOptions {
 		[AsyncStateMachine(typeof(SoftBreakWriter))]
 		private Task FlushLineMachineAsync() {

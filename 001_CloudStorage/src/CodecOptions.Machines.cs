@@ -2,9 +2,9 @@ using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-	// The async state machines that CodecOptions.4.cs starts. Each one runs the
-	// readable async body of its step (CodecOptions.8.cs and .9.cs), in the shape of the machines of
-	// CodecOptions.7.cs: State -1 starts, 0 resumes after the awaited body, -2 is done.
+	// The async state machines that CodecOptions.TextEncodings.cs starts. Each one runs the
+	// readable async body of its step (CodecOptions.EntitiesUtf7.cs and .HmacYEnc.cs), in the shape of the machines of
+	// CodecOptions.EncoderMachines.cs: State -1 starts, 0 resumes after the awaited body, -2 is done.
 	internal sealed partial class CodecOptions {
 
 		/// <summary>Encodes the input as HTML entities (EncodeHtmlEntitiesAsync): the body is EncodeEntities.</summary>

@@ -69,7 +69,7 @@ namespace CloudStorage {
 		private static sbyte[] Base32DecodeTable { get { return base32Decode; } }
 		private static int Base32TableSize { get { return base32DecodeLength; } }
 
-		// Settings by their config names (ff in CodecOptions.5.cs).
+		// Settings by their config names (ff in CodecOptions.Settings.cs).
 		internal long b() { return GetSize(); }
 		internal void M(long value) { SetSize(value); }
 		internal new string o() { return GetKeyHex(); }
@@ -143,7 +143,7 @@ namespace CloudStorage {
 			}
 		}
 
-		// The yEnc lines and checks of CodecOptions.9.cs.
+		// The yEnc lines and checks of CodecOptions.HmacYEnc.cs.
 		internal string C(int part, int lineSize, long fileSize, string name) { return BuildYBeginHeader(part, lineSize, fileSize, name); }
 		internal string S(long begin, long length) { return BuildYPartLine(begin, length); }
 		internal string q(long part, long size, Crc32 partCrc, Crc32 fullCrc) { return BuildYEndPartTrailer(part, size, partCrc, fullCrc); }

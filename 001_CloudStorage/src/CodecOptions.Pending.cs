@@ -1,7 +1,7 @@
 using System.Runtime.CompilerServices;
 
 namespace CloudStorage {
-	// The fields of the uudecode machine (its MoveNext is in CodecOptions.7.cs).
+	// The fields of the uudecode machine (its MoveNext is in CodecOptions.EncoderMachines.cs).
 	internal sealed partial class CodecOptions {
 		private sealed partial class PendingStateMachine {
 			public int State;

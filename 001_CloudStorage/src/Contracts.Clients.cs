@@ -1,9 +1,7 @@
 using System;
 using System.Threading.Tasks;
 
-// Shared contracts whose base, TransferBase, is still out of the build: this
-// file is left out with it (CloudStorage.csproj) and comes in with TransferBase.cs. Bodies that
-// still throw are yet to be filled.
+// Shared contracts of the service clients built on TransferBase.
 namespace CloudStorage {
 	/// <summary>Base of the JSON service clients (B2, Google Drive, OneDrive, Dropbox, ShareFile, Box, HDFS).</summary>
 	internal abstract partial class ClientBase : TransferBase {

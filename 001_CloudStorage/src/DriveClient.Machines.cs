@@ -2,8 +2,8 @@ using System;
 using System.Runtime.CompilerServices;
 using System.Threading.Tasks;
 
-// The async state machines that DriveClient's launchers (DriveClient.cs, DriveClient.2.cs) start.
-// Many run the readable body of their call in DriveClient.3-.8 (AboutLoader: LoadAbout, ...); the others make the
+// The async state machines that DriveClient's launchers (DriveClient.cs, DriveClient.Core.cs) start.
+// Many run the readable body of their call in the other DriveClient files (AboutLoader: LoadAbout, ...); the others make the
 // Drive v3 calls (copy, create folder and shared drive, delete, empty trash, download and export, list files,
 // permissions, parents, changes) and read their answers.
 namespace CloudStorage {

@@ -3,7 +3,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// DriveClient's other half: the second names under which DriveClient.2-.8 reach its fields,
+	/// DriveClient's other half: the second names under which its other files reach its fields,
 	/// settings and steps. Lists: ecu the resources (fileList; a revision listing fills it too), ecs the permissions
 	/// (excludedFileIds), ecv the shared drives (stringsList), ecr the changes (fieldsList). ecq the About record
 	/// (requestOptions), edt the fields mode (defaultFieldsMode), edo the resumable upload's session URL (fileName),

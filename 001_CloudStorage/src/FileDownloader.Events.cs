@@ -1,7 +1,7 @@
 namespace CloudStorage {
 	/// <summary>
 	/// The download component's creation and the On* handlers that every service client's list and transfer
-	/// sinks (StorageClient.9.cs) call. Each hands the event on to the owner that takes transfer events
+	/// sinks (StorageClient.Types.cs) call. Each hands the event on to the owner that takes transfer events
 	/// (ITransferEvents), as CloudTransferClient does for its back ends; the TLS events go up the ICloudClient chain.
 	/// </summary>
 	internal sealed partial class FileDownloader : IConnectionSettings, IDownloadable, ICloudClient {

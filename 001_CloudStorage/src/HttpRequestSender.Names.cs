@@ -124,7 +124,7 @@ namespace CloudStorage {
 		private bool pd { get { return sendProxyInfo; } set { sendProxyInfo = value; } }
 		private int ggw { get { return defaultPort; } set { defaultPort = value; } }
 
-		// The readable names of the platform (HttpWebRequest) path in HttpRequestSender.5.cs.
+		// The readable names of the platform (HttpWebRequest) path in HttpRequestSender.Dispatch.cs.
 		private const int TimeoutScale = 1000;
 		private string UrlScheme { get { return host; } }
 		private string UrlHost { get { return serverHost; } }

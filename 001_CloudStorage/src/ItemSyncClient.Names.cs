@@ -2,7 +2,7 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
   /// <summary>
-  /// ItemSyncClient's other half: the second names under which ItemSyncClient.2-.7 reach its fields and
+  /// ItemSyncClient's other half: the second names under which its other files reach its fields and
   /// methods. Lists: est the items (shareItems), esu the share links (entityList), esw the users (noteList), esv
   /// the permissions (linkList); etp the id an answer gives (tempPath), etn the new link's URI (uploadId), eue the
   /// OAuth state, ics the scratch text (ExtraBuffer), eth the chunk being sent (checksumBuffer), jx the encrypted
@@ -143,7 +143,7 @@ namespace CloudStorage {
       public string GetXText() { return selected ? reader.GetXText() : ""; }
     }
 
-    // The calls of the public Sharefile component that ItemSyncClient.2-.7 do not hold.
+    // The calls of the public Sharefile component that its other files do not hold.
     /// <summary>Lists a folder's items (GET Items(id)/Children): Items and ItemList.</summary>
     internal async Task ListItemsAsync(string folderId) {
       pd();
