@@ -208,7 +208,7 @@ Partial Public Class clsWorkerThread
         End If
         ' A nonzero status means this page failed. If the user answers No, the next failing page
         ' asks again.
-        If status <> 0 Then
+        If status <> GdPictureStatus.OK Then
             If Not (_cancellationPending) Then
                 If MessageBox.Show("An error occured on page " & pageNo.ToString & ". Do you want to cancel the process? Status: " & status.ToString(), "error", MessageBoxButtons.YesNo, MessageBoxIcon.Error) = DialogResult.Yes Then
                     ' Actually cancel the processing

@@ -324,18 +324,18 @@ Partial Public Class clsWorkerThread
                         PDFError = pagesPDF.SaveToFile(Temp_Path() & "\tmpPDF.pdf", EncryptType, PDFSettings.PDFUserPassword, PDFSettings.PDFPassword, bAllowprint, bAllowCopyContents, bAllowchanges, True, True, bAllowCopyContents, False, bAllowprint)
 
                         PDFError = pagesPDF.Merge2Documents(outputPDFDocument, Temp_Path() & "\tmpPDF.pdf", outputPDFDocument)
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
                     Else
                         PDFError = pagesPDF.SaveToFile(outputPDFDocument, EncryptType, PDFSettings.PDFUserPassword, PDFSettings.PDFPassword, bAllowprint, bAllowCopyContents, bAllowchanges, True, True, bAllowCopyContents, False, bAllowprint)
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
                     End If
                 Else
                     PDFError = pagesPDF.SaveToFile(outputPDFDocument, EncryptType, PDFSettings.PDFUserPassword, PDFSettings.PDFPassword, bAllowprint, bAllowCopyContents, bAllowchanges, True, True, bAllowCopyContents, False, bAllowprint)
-                    If PDFError <> 0 Then
+                    If PDFError <> GdPictureStatus.OK Then
                         NotifyError("gdSavetoPDF" & PDFError.ToString)
                     End If
                 End If
@@ -345,7 +345,7 @@ Partial Public Class clsWorkerThread
                     If File.Exists(outputPDFDocument) Then
                         pagesPDF.SaveToFile(Temp_Path() & "\tmpPDF.pdf", True)
                         PDFError = pagesPDF.Merge2Documents(outputPDFDocument, Temp_Path() & "\tmpPDF.pdf", outputPDFDocument)
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
 
@@ -353,7 +353,7 @@ Partial Public Class clsWorkerThread
                     Else
                         PDFError = pagesPDF.SaveToFile(outputPDFDocument)
 
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
 
@@ -366,7 +366,7 @@ Partial Public Class clsWorkerThread
                         'check if this file name has been used before 
                         outputPDFDocument = GetSequFileName(outputPDFDocument)
                         PDFError = pagesPDF.SaveToFile(outputPDFDocument)
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
 
@@ -375,7 +375,7 @@ Partial Public Class clsWorkerThread
                             File.Delete(outputPDFDocument)
                         End If
                         PDFError = pagesPDF.SaveToFile(outputPDFDocument)
-                        If PDFError <> 0 Then
+                        If PDFError <> GdPictureStatus.OK Then
                             NotifyError("gdSavetoPDF" & PDFError.ToString)
                         End If
 

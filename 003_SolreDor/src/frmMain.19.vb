@@ -131,7 +131,7 @@ Partial Public Class frmMain
                     SetOcrParameters("ABCDEFGHIJKLMNOPQRSTUVWXYZ1234567890")
                     ' Orientation is read only when the OCR setup reported status 0. Otherwise
                     ' mvarrotaion stays 0 and the page is not turned.
-                    If _gdPictureOcr.GetStat = 0 Then mvarrotaion = _gdPictureOcr.GetOrientation()
+                    If _gdPictureOcr.GetStat = GdPictureStatus.OK Then mvarrotaion = _gdPictureOcr.GetOrientation()
                     If mvarrotaion = 90 Then
                         ' The detected orientation is undone by turning the opposite way: 90 is
                         ' corrected with Rotate270 and 270 with Rotate90.
@@ -552,7 +552,7 @@ Partial Public Class frmMain
             GdViewerOCROriginal.GetDisplayedArea(mvarleft, mvartop, mvarwidth, mvarheight)
             ' The processed viewer mirrors the original only when its last operation reported
             ' status 0.
-            If GdViewerOCRImageProcessed.GetStat = 0 Then
+            If GdViewerOCRImageProcessed.GetStat = GdPictureStatus.OK Then
                 GdViewerOCRImageProcessed.ZoomArea(mvarleft, mvartop, mvarwidth, mvarheight)
 
             End If
@@ -568,7 +568,7 @@ Partial Public Class frmMain
         Dim mvarheight As Integer
         Try
             GdViewerOCROriginal.GetDisplayedArea(mvarleft, mvartop, mvarwidth, mvarheight)
-            If GdViewerOCRImageProcessed.GetStat = 0 Then
+            If GdViewerOCRImageProcessed.GetStat = GdPictureStatus.OK Then
                 GdViewerOCRImageProcessed.ZoomArea(mvarleft, mvartop, mvarwidth, mvarheight)
 
             End If
@@ -584,7 +584,7 @@ Partial Public Class frmMain
         Dim mvarheight As Integer
         Try
             GdViewerOCRImageProcessed.GetDisplayedArea(mvarleft, mvartop, mvarwidth, mvarheight)
-            If GdViewerOCROriginal.GetStat = 0 Then
+            If GdViewerOCROriginal.GetStat = GdPictureStatus.OK Then
             End If
         Catch ex As Exception
 

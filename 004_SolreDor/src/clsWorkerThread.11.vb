@@ -610,16 +610,16 @@ Partial Public Class clsWorkerThread
             '***************************************************************************
             '* Remarks - Clone the page to another PDF
             '***************************************************************************
-            If outPDF0.ClonePage(inPDF, inPage) <> 0 Then
+            If outPDF0.ClonePage(inPDF, inPage) <> GdPictureStatus.OK Then
                 ' Shows a modal box and stops the search with 0 hits.
                 MsgBox("Error loading redaction page")
                 Return 0
             End If
-            If outPDF0.SaveToFile(tmpPage) <> 0 Then
+            If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
                 WriteThreadLog("  Clone File error. retrying page " & inPage.ToString, 1)
                 ' One retry after _sleepWait milliseconds. A second failure returns 0.
                 Threading.Thread.Sleep(_sleepWait)
-                If outPDF0.SaveToFile(tmpPage) <> 0 Then
+                If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
                     Return 0
                 End If
             End If

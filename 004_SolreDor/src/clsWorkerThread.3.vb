@@ -159,7 +159,7 @@ Partial Public Class clsWorkerThread
             gdd.Dispose()
             ' A non-zero save status is only reported. The function still returns True unless an
             ' exception occurs.
-            If PageStat <> 0 Then
+            If PageStat <> GdPictureStatus.OK Then
                 NotifyError("gdSavetoPDF" & PageStat.ToString)
             End If
 

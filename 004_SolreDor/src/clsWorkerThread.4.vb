@@ -49,7 +49,7 @@ Partial Public Class clsWorkerThread
                     compressType = GdPicture14.TiffCompression.TiffCompressionCCITT4
                 End If
                 With inDocItem
-                    If oGdPDF.LoadFromFile(pdfSourceFile, False) = 0 Then
+                    If oGdPDF.LoadFromFile(pdfSourceFile, False) = GdPicture14.GdPictureStatus.OK Then
 
                         thisDoc = oGdPDF.GetPageCount
 
@@ -69,7 +69,7 @@ Partial Public Class clsWorkerThread
                             ' Once a save returns a non-OK status, every remaining page is skipped
                             ' rather than the loop exiting. The skipped pages leave imageCounter
                             ' short of the page count, which the check after the loop reports.
-                            If status <> 0 Then
+                            If status <> GdPicture14.GdPictureStatus.OK Then
                                 Continue For
                             End If
 
@@ -307,7 +307,7 @@ BailOut:
 
                 thisDoc = gdPicture.CreateGdPictureImageFromFile(filetoProcess)
 
-                If gdPicture.GetStat = 0 Then
+                If gdPicture.GetStat = GdPicture14.GdPictureStatus.OK Then
                     pageCount = gdPicture.GetPageCount(thisDoc)
                     Dim imageCounter As Integer = 0
 
@@ -315,7 +315,7 @@ BailOut:
                         NotifyStatus("   Performing 2D adaptive thresholding threshold=" & DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold.ToString & " ,Sensitivity=" & DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity.ToString & " ,Kernel=" & DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel.ToString)
                     End If
                     For thisPage = 1 To pageCount
-                        If status <> 0 Then
+                        If status <> GdPicture14.GdPictureStatus.OK Then
                             Continue For
                         End If
 

@@ -136,7 +136,7 @@ Partial Public Class frmMain
 
                                 ' A failed OCR status leaves orientation at 0, so the page is not
                                 ' rotated.
-                                If _gdPictureOcr.GetStat = 0 Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
+                                If _gdPictureOcr.GetStat = GdPictureStatus.OK Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
                                 ' A detected angle is undone by turning the other way round: 90 is
                                 ' corrected with value 3 (Rotate270FlipNone), 180 with 2 and 270
                                 ' with 1 (Rotate90FlipNone). Any other reading, including 0,
@@ -228,7 +228,7 @@ Partial Public Class frmMain
                                 _document.ImageId = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, 0, 0, cwidth, cheight)
                                 _gdPictureOcr.SetImage(_document.ImageId)
 
-                                If _gdPictureOcr.GetStat = 0 Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
+                                If _gdPictureOcr.GetStat = GdPictureStatus.OK Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
                                 If orientation = 90 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 3)
                                     popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")

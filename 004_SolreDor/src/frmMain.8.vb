@@ -629,7 +629,7 @@ Partial Public Class frmMain
             status = oGdPicturePDF.GetStat
             ' Zero is GdPictureStatus.OK. A bookmark whose title or action cannot be read is not
             ' copied, but its children and siblings are still walked.
-            If status = 0 Then
+            If status = GdPictureStatus.OK Then
 
                 Dim actionType As PdfActionType = oGdPicturePDF.GetActionType(actionID)
                 zoom = 0
@@ -641,7 +641,7 @@ Partial Public Class frmMain
                 pageNumber = -1
                 status = oGdPicturePDF.GetActionPageDestination(actionID, type, pageNumber, zoom, left, top, right, _
                                                                 bottom)
-                If status = 0 Then
+                If status = GdPictureStatus.OK Then
 
                     ' With pageNumber 1 and offset 7, destPage is 8 and SourcePage is 7, the
                     ' thumbnail list index one below the page number.
@@ -671,7 +671,7 @@ Partial Public Class frmMain
 
             Dim childrenCount As Integer = oGdPicturePDF.GetBookmarkChildCount(bookmarkID)
             status = oGdPicturePDF.GetStat()
-            If status <> 0 Then
+            If status <> GdPictureStatus.OK Then
 
                 strError = strError & "  This error occurs in GetBookMarkChildCount(): status = " & status.ToString() & _
                            vbCrLf
@@ -681,7 +681,7 @@ Partial Public Class frmMain
             If childrenCount > 0 Then
                 Dim childBookmarkID As Integer = oGdPicturePDF.GetBookmarkFirstChildID(bookmarkID)
                 status = oGdPicturePDF.GetStat()
-                If status <> 0 Then
+                If status <> GdPictureStatus.OK Then
 
                     strError = strError & "  This error occurs in GetBookMarkFirstChildID(): status = " & _
                                status.ToString() & vbCrLf
@@ -735,7 +735,7 @@ Partial Public Class frmMain
 
             status = oGdPicturePDF.GetStat
             status = oGdPicturePDF.GetStat
-            If status = 0 Then
+            If status = GdPictureStatus.OK Then
                 ' The loop runs level + 1 times. Level 0 gives 2 spaces in the node text and 3 in
                 ' the message, and level 2 gives 6 and 9.
                 For ss As Integer = 0 To level
@@ -758,7 +758,7 @@ Partial Public Class frmMain
             secondaryMyNode.Tag = oGdPicturePDF.GetBookmarkActionID(bookmarkID)
             secondaryMyNode.ImageIndex = 28
 
-            If status = 0 Then
+            If status = GdPictureStatus.OK Then
                 Dim actionType As PdfActionType = oGdPicturePDF.GetActionType(actionID)
                 zoom = 0
                 left = 0
@@ -769,7 +769,7 @@ Partial Public Class frmMain
                 pageNumber = -1
                 status = oGdPicturePDF.GetActionPageDestination(actionID, type, pageNumber, zoom, left, top, right, _
                                                                 bottom)
-                If status = 0 Then
+                If status = GdPictureStatus.OK Then
 
                     secondaryMyNode.Tag = (pageNumber + pageoffset).ToString
 
@@ -786,7 +786,7 @@ Partial Public Class frmMain
             ' Process children of the bookmark:
             Dim childrenCount As Integer = oGdPicturePDF.GetBookmarkChildCount(bookmarkID)
             status = oGdPicturePDF.GetStat()
-            If status <> 0 Then
+            If status <> GdPictureStatus.OK Then
                 message = message & "  This error occurs in GetBookMarkChildCount(): status = " & status.ToString() & _
                           vbCrLf
 
@@ -794,7 +794,7 @@ Partial Public Class frmMain
             If childrenCount > 0 Then
                 Dim childBookmarkID As Integer = oGdPicturePDF.GetBookmarkFirstChildID(bookmarkID)
                 status = oGdPicturePDF.GetStat()
-                If status <> 0 Then
+                If status <> GdPictureStatus.OK Then
 
                     message = message & "  This error occurs in GetBookMarkFirstChildID(): status = " & status.ToString() & _
                               vbCrLf

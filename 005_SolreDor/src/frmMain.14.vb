@@ -133,7 +133,7 @@ Partial Public Class frmMain
 
                                 ' Orientation is only read when the OCR engine reports status 0.
                                 ' Otherwise intRotation stays 0 and the page is not rotated.
-                                If _gdPictureOcr.GetStat = 0 Then
+                                If _gdPictureOcr.GetStat = GdPictureStatus.OK Then
                                     intRotation = _gdPictureOcr.GetOrientation()
                                 End If
                                 ' The page is turned the opposite way to the reported orientation
@@ -229,7 +229,7 @@ Partial Public Class frmMain
 
                                 _gdPictureOcr.SetImage(_document.ImageId)
 
-                                If _gdPictureOcr.GetStat = 0 Then
+                                If _gdPictureOcr.GetStat = GdPictureStatus.OK Then
                                     intRotation = _gdPictureOcr.GetOrientation()
                                 End If
                                 If intRotation = 90 Then

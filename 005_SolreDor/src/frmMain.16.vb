@@ -515,12 +515,12 @@ Partial Public Class frmMain
                 popupNotification("The QA File " & strSourcePDFnew & " does not exist")
             End If
 
-            If GDcurrentPDF.GetStat = 0 Then
+            If GDcurrentPDF.GetStat = GdPictureStatus.OK Then
                 Dim w As Double = GDcurrentPDF.GetPageWidth
                 Dim h As Double = GDcurrentPDF.GetPageHeight
 
             End If
-            If Not GDcurrentPDF.GetStat() = 0 Then ' success is 0 all errors are greater than 0
+            If Not GDcurrentPDF.GetStat() = GdPictureStatus.OK Then ' success is 0 all errors are greater than 0
                 ErrString = ErrString & vbCrLf & "The file in QC could Not be loaded."
             End If
 
