@@ -527,15 +527,15 @@ Partial Public Class frmMain
     ''' </summary>
     Private Sub frmMain_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles Me.KeyUp
         If e.KeyCode = Keys.Escape Then
-            gdviewerminingOverview.MouseMode = 0 ' disable any mouse mode that might be selected on the viewer
-            GdViewerIndexing.MouseMode = 0 ' disable any mouse mode that might be selected on the viewer
+            gdviewerminingOverview.MouseMode = GdPicture14.ViewerMouseMode.MouseModeDefault ' disable any mouse mode that might be selected on the viewer
+            GdViewerIndexing.MouseMode = GdPicture14.ViewerMouseMode.MouseModeDefault ' disable any mouse mode that might be selected on the viewer
             lblMouse.Visible = False
         End If
     End Sub
     Private Sub gdviewerminingOverview_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs) Handles gdviewerminingOverview.KeyUp
         If e.KeyCode = Keys.Escape Then
-            gdviewerminingOverview.MouseMode = 0 ' disable any mouse mode that might be selected on the viewer
-            GdViewerIndexing.MouseMode = 0 ' disable any mouse mode that might be selected on the viewer
+            gdviewerminingOverview.MouseMode = GdPicture14.ViewerMouseMode.MouseModeDefault ' disable any mouse mode that might be selected on the viewer
+            GdViewerIndexing.MouseMode = GdPicture14.ViewerMouseMode.MouseModeDefault ' disable any mouse mode that might be selected on the viewer
             lblMouse.Visible = False
         End If
     End Sub

@@ -40,7 +40,7 @@ Partial Public Class frmMain
             Dim zonelabel As LabelX
             Dim zoneTextBox As DevComponents.DotNetBar.Controls.TextBoxX
 
-            If gdviewerminingOverview.MouseMode = 1 And e.Button = MouseButtons.Left Then
+            If gdviewerminingOverview.MouseMode = GdPicture14.ViewerMouseMode.MouseModeAreaSelection And e.Button = MouseButtons.Left Then
 
                 If gdviewerminingOverview.IsRect Then
 
@@ -254,8 +254,8 @@ Partial Public Class frmMain
 
             Else
 
-                ' Right-button releases and mouse mode 2 change nothing.
-                If e.Button = MouseButtons.Right Or gdviewerminingOverview.MouseMode = 2 Then
+                ' Right-button releases and pan mode change nothing.
+                If e.Button = MouseButtons.Right Or gdviewerminingOverview.MouseMode = GdPicture14.ViewerMouseMode.MouseModePan Then
                     Exit Sub
                 End If
 
