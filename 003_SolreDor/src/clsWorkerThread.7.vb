@@ -400,10 +400,10 @@ Partial Public Class clsWorkerThread
             tmpH = CDbl(BCPosition(3)) + (2 * RedactionBuffer)
 
 
-            posL = CSng(tmpL)
-            posT = CSng(tmpT)
-            posW = CSng(tmpW)
-            posH = CSng(tmpH)
+            posL = tmpL
+            posT = tmpT
+            posW = tmpW
+            posH = tmpH
 
             'try and convert the coordinates to normalized coordinates
             ConvertImageToPDFCoordinates(Temp_Path() & indoc.GUIID & ".tif", iPage, CInt(posL), CInt(posT), CInt(posW), CInt(posH), l, t, w, h)

@@ -242,7 +242,7 @@ Partial Public Class clsWorkerThread
 
                     BarList(1) = mvarBarcodeResult
 
-                    mvarBarcodePosition = CStr(mvarBarcodeLeft & "," & mvarBarcodeTop)
+                    mvarBarcodePosition = mvarBarcodeLeft & "," & mvarBarcodeTop
 
                     mvarBarcodeResult = ""
                     mvarBCType = ""
@@ -316,13 +316,13 @@ Partial Public Class clsWorkerThread
                                 If BarList(I).ToLower.Contains(DocTypePropsArray(_ThreadId).SplitOnCOntainingString.ToLower) Then
                                     mvarBarcodeResult = mvarBarcodeResult & "|" & BarList(I)
                                     mvarBCType = mvarBCType & "|" & BarType(I)
-                                    mvarBarcodePosition = mvarBarcodePosition & "|" & CStr(BarLeft(I) & "," & BarTop(I) & "," & BarBottom(I) & "," & BarRight(I))
+                                    mvarBarcodePosition = mvarBarcodePosition & "|" & BarLeft(I) & "," & BarTop(I) & "," & BarBottom(I) & "," & BarRight(I)
                                     mvarConfidence = mvarConfidence & "|" & barConfidence(I)
                                 End If
                             Else
                                 mvarBarcodeResult = mvarBarcodeResult & "|" & BarList(I)
                                 mvarBCType = mvarBCType & "|" & BarType(I)
-                                mvarBarcodePosition = mvarBarcodePosition & "|" & CStr(BarLeft(I) & "," & BarTop(I) & "," & BarBottom(I) & "," & BarRight(I))
+                                mvarBarcodePosition = mvarBarcodePosition & "|" & BarLeft(I) & "," & BarTop(I) & "," & BarBottom(I) & "," & BarRight(I)
                                 mvarConfidence = mvarConfidence & "|" & barConfidence(I)
                             End If
 

@@ -782,7 +782,7 @@ Public Class frmIndexSettings
             Dim nowLeft As Integer = GdViewerZones.GetDocumentLeft
             Dim nowTop As Integer = GdViewerZones.GetDocumentTop
             Me.GdViewerZones.AddRegionInches(lvfields.SelectedItems(0).Text, rect.Left, rect.Top, rect.Width, rect.Height, CType(1, GdPicture14.ForegroundMixMode), Color.Azure)
-            GdViewerZones.CopyRegionToClipboard(CInt(rectX), CInt(rectY), CInt(rectWidth), CInt(rectHeight))
+            GdViewerZones.CopyRegionToClipboard(rectX, rectY, rectWidth, rectHeight)
             GdViewerZones.DisplayFromGdPictureImage(locImage)
             Dim item As String
 

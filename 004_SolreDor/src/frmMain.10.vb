@@ -627,15 +627,15 @@ Partial Public Class frmMain
     ''' Index targets are stored trimmed on every keystroke, so IndexProps always mirrors the boxes.
     ''' </summary>
     Private Sub txtSQLServer_TextChanged(sender As Object, e As EventArgs) Handles txtTargetSQLServer.TextChanged
-        ModuleStartUp.IndexProps.indexSQLServer = CStr(Trim(txtTargetSQLServer.Text))
+        ModuleStartUp.IndexProps.indexSQLServer = Trim(txtTargetSQLServer.Text)
     End Sub
 
     Private Sub txtSQLDBName_TextChanged(sender As Object, e As EventArgs) Handles txtTargetSQLDBName.TextChanged
-        ModuleStartUp.IndexProps.indexSQLDBName = CStr(Trim(txtTargetSQLDBName.Text))
+        ModuleStartUp.IndexProps.indexSQLDBName = Trim(txtTargetSQLDBName.Text)
     End Sub
 
     Private Sub txtTableName_TextChanged(sender As Object, e As EventArgs) Handles txtTargetTableName.TextChanged
-        ModuleStartUp.IndexProps.indexTableName = CStr(Trim(txtTargetTableName.Text))
+        ModuleStartUp.IndexProps.indexTableName = Trim(txtTargetTableName.Text)
     End Sub
 
     Private Sub txtIndexAccessDB_TextChanged(sender As Object, e As EventArgs) Handles txtIndexAccessDB.TextChanged
@@ -643,7 +643,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub chkUseInternalProfiles_CheckedChanged(sender As Object, e As EventArgs) Handles chkUseInternalProfiles.CheckedChanged
-        ModuleStartUp.IndexProps.IndexUsingInternalProfiles = CBool(chkUseInternalProfiles.Checked)
+        ModuleStartUp.IndexProps.IndexUsingInternalProfiles = chkUseInternalProfiles.Checked
     End Sub
 
     Private Sub chkIndexSavetoDB_CheckedChanged(sender As Object, e As EventArgs) Handles chkIndexSavetoDB.CheckedChanged

@@ -566,7 +566,7 @@ Partial Public Class frmMain
         ' converts them back on return, so they always hold whole numbers.
         GetZoneLocations(zoneLocation, left, top, width, height, OCRPage)
         ' Zones on other pages return an empty string and leave the overview regions untouched.
-        If CInt(OCRPage) <> intPage Then
+        If OCRPage <> intPage Then
             Return ""
         End If
 

@@ -309,7 +309,7 @@ Partial Public Class frmMain
             iW = myPosSplit(2) + (2 * RedactionBuffer)
             iH = (myPosSplit(3)) + (2 * RedactionBuffer)
 
-            Left = CSng(iX) : Top = CSng(iY) : Width = CSng(iW) : Height = CSng(iH)
+            Left = iX : Top = iY : Width = iW : Height = iH
 
             ' Image-pixel positions are mapped through the TIF rendered for this document, so that
             ' file must exist for iPage.

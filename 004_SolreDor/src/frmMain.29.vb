@@ -409,7 +409,7 @@ Partial Public Class frmMain
                         searchRegexString = Me.comboRegex.SelectedValue
 
                         ' myOutput(0)= occurences, myoutput(1) = pattern, myOutput(2)= Suspect Item
-                        myOutput = IRServices.PDFFindAndReplaceGDPDF(inPhrase, CStr(searchRegexString), GDcurrentPDF, CurrentGDpage)
+                        myOutput = IRServices.PDFFindAndReplaceGDPDF(inPhrase, searchRegexString, GDcurrentPDF, CurrentGDpage)
                         ' The marker searches below run on the last page of the reloaded document.
                         Dim newCount = GDcurrentPDF.GetPageCount()
                         reloadPDFandThumbTags()
