@@ -1670,7 +1670,7 @@ Module ModuleStartUp
         PDFSettings.PDFBookMarkPattern = GetINISetting(iniFile, inProfile, "PDFBookMarkPattern")
         PDFSettings.SavetoPDFHeader = CType(GetINISetting(iniFile, inProfile, "SavetoPDFHeader"), Boolean)
         'maintain mutual exclusivity
-        If CType(IRSession.AppendToExisting, Boolean) And CType(IRSession.SequenceFileName, Boolean) Then
+        If IRSession.AppendToExisting And IRSession.SequenceFileName Then
             IRSession.AppendToExisting = True
             IRSession.SequenceFileName = False
         End If
