@@ -10,7 +10,7 @@ namespace CloudStorage
 	/// 256.
 	/// </summary>
 	[ComVisible(false)]
-	internal class AesCipher : HL{
+	internal class AesCipher : BlockCipherAlgorithm{
 		public AesCipher() {
 			this.LegalKeySizesValue=new KeySizes[]{new KeySizes(128,256,64)};
 			this.LegalBlockSizesValue=new KeySizes[]{new KeySizes(128,128,0)};
@@ -29,53 +29,53 @@ namespace CloudStorage
 			GX(HashFactory.mm(BlockSizeValue/8));
 		} 
 		public override ICryptoTransform CreateDecryptor(byte[] key,byte[] iv) {
-			// Mode 7 uses vH, built from the key alone, so the IV is not passed.
+			// Mode 7 uses AesKeyWrapTransform, built from the key alone, so the IV is not passed.
 			if (this.ModeValue==(System.Security.Cryptography.CipherMode)7) {
-				return new vH(key,false);
+				return new AesKeyWrapTransform(key,false);
 			} else {
 				return new AesDecryptTransform(key,iv,this.ModeValue,this.PaddingValue,this.FeedbackSizeValue);
 			}
 		} 
 		public override ICryptoTransform CreateEncryptor(byte[] key,byte[] iv) {
 			if (this.ModeValue==(System.Security.Cryptography.CipherMode)7) {
-				return new vH(key,true);
+				return new AesKeyWrapTransform(key,true);
 			} else {
 				return new AesEncryptTransform(key,iv,this.ModeValue,this.PaddingValue,this.FeedbackSizeValue);
 			}
 		} 
 	}
 	[ComVisible(false)]
-	internal sealed class AesEncryptTransform : AO{
+	internal sealed class AesEncryptTransform : EncryptingBlockTransform{
 		internal AesEncryptTransform(byte[] key,byte[] iv,System.Security.Cryptography.CipherMode mode,System.Security.Cryptography.PaddingMode padding,int feedbackSize) : base(iv,16,16,mode,padding,feedbackSize) {
-			this.rounds=vj.v(key,0,key.Length,this.roundKeys,new uint[64]);
+			this.rounds=AesBlockCipher.v(key,0,key.Length,this.roundKeys,new uint[64]);
 			this.fbg=true;
 			this.p=true;
 		} 
 		protected override void s() {
-			vj.J(this.fbk,this.roundKeys,this.rounds);
+			AesBlockCipher.J(this.fbk,this.roundKeys,this.rounds);
 		} 
 		private uint[] roundKeys=new uint[64];
 		private int rounds=10;
 	}   
 	[ComVisible(false)]
-	internal sealed class AesDecryptTransform : Ak{
+	internal sealed class AesDecryptTransform : DecryptingBlockTransform{
 		internal AesDecryptTransform(byte[] key,byte[] iv,System.Security.Cryptography.CipherMode mode,System.Security.Cryptography.PaddingMode padding,int feedbackSize) : base(iv,16,16,mode,padding,feedbackSize) {
-			// In CFB and OFB decryption reuses the encryptor's schedule and vj.J, since those
+			// In CFB and OFB decryption reuses the encryptor's schedule and AesBlockCipher.J, since those
 			// modes only run the cipher forward, and mode 6 is treated the same. Other modes take
-			// the schedule from vj.v's second array.
+			// the schedule from AesBlockCipher.v's second array.
 			if (this.fbm==System.Security.Cryptography.CipherMode.CFB || this.fbm==System.Security.Cryptography.CipherMode.OFB || this.fbm==(System.Security.Cryptography.CipherMode)6) { 
-				this.rounds=vj.v(key,0,key.Length,this.roundKeys,new uint[64]); 
+				this.rounds=AesBlockCipher.v(key,0,key.Length,this.roundKeys,new uint[64]); 
 			} else { 
-				this.rounds=vj.v(key,0,key.Length,new uint[64],this.roundKeys); 
+				this.rounds=AesBlockCipher.v(key,0,key.Length,new uint[64],this.roundKeys); 
 			}
 			this.fbg=true;
 			this.p=true; 
 		}
 		protected override void w() {
 			if (this.fbm==System.Security.Cryptography.CipherMode.CFB || this.fbm==System.Security.Cryptography.CipherMode.OFB || this.fbm==(System.Security.Cryptography.CipherMode)6) { 
-				vj.J(this.fbk,this.roundKeys,this.rounds); 
+				AesBlockCipher.J(this.fbk,this.roundKeys,this.rounds); 
 			} else { 
-				vj.p(this.fbk,this.roundKeys,this.rounds); 
+				AesBlockCipher.p(this.fbk,this.roundKeys,this.rounds); 
 			}
 		}
 		private uint[] roundKeys=new uint[64];

@@ -4,7 +4,7 @@ using System.Security.Cryptography;
 
 namespace CloudStorage {
 	/// <summary>The managed block cipher base of AesCipher: key (O) and IV (GX) setters over SymmetricAlgorithm.</summary>
-	internal abstract class HL : SymmetricAlgorithm {
+	internal abstract class BlockCipherAlgorithm : SymmetricAlgorithm {
 		/// <summary>Sets the key.</summary>
 		protected void O(byte[] key) { KeyValue = key; KeySizeValue = key.Length * 8; }
 		/// <summary>Sets the IV.</summary>
@@ -147,8 +147,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The encrypting transform base: s() enciphers fbk.</summary>
-	internal abstract class AO : BlockModeTransform {
-		protected AO(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
+	internal abstract class EncryptingBlockTransform : BlockModeTransform {
+		protected EncryptingBlockTransform(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
 			: base(iv, inputBlockSize, outputBlockSize, mode, padding, feedbackSize, true) { }
 		protected abstract void s();
 		protected override void Cipher() { s(); }
@@ -156,8 +156,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The decrypting transform base: w() deciphers fbk (in CFB, OFB and CTR it runs the cipher forward).</summary>
-	internal abstract class Ak : BlockModeTransform {
-		protected Ak(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
+	internal abstract class DecryptingBlockTransform : BlockModeTransform {
+		protected DecryptingBlockTransform(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
 			: base(iv, inputBlockSize, outputBlockSize, mode, padding, feedbackSize, false) { }
 		protected abstract void w();
 		protected override void Cipher() { w(); }
@@ -165,9 +165,9 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The AES block cipher (FIPS 197): key schedules (v), and one block enciphered (J) or deciphered (p) in place.</summary>
-	internal static class vj {
+	internal static class AesBlockCipher {
 		private static readonly byte[] Sbox = new byte[256], InvSbox = new byte[256];
-		static vj() {
+		static AesBlockCipher() {
 			byte p = 1, q = 1;
 			do {
 				p = (byte)(p ^ (p << 1) ^ ((p & 0x80) != 0 ? 0x1b : 0));
@@ -246,11 +246,11 @@ namespace CloudStorage {
 	}
 
 	/// <summary>AES key wrap (RFC 3394), AesCipher's mode 7: wraps (encrypt) or unwraps a key with the key-encryption key.</summary>
-	internal sealed class vH : ICryptoTransform {
+	internal sealed class AesKeyWrapTransform : ICryptoTransform {
 		private readonly uint[] encKeys = new uint[64], decKeys = new uint[64];
 		private readonly int rounds;
 		private readonly bool wrap;
-		public vH(byte[] key, bool encrypt) { rounds = vj.v(key, 0, key.Length, encKeys, decKeys); wrap = encrypt; }
+		public AesKeyWrapTransform(byte[] key, bool encrypt) { rounds = AesBlockCipher.v(key, 0, key.Length, encKeys, decKeys); wrap = encrypt; }
 		public int InputBlockSize { get { return 8; } }
 		public int OutputBlockSize { get { return 8; } }
 		public bool CanTransformMultipleBlocks { get { return false; } }
@@ -272,7 +272,7 @@ namespace CloudStorage {
 				for (int i = 0; i < n; i++) { r[i] = new byte[8]; Array.Copy(inputBuffer, inputOffset + 8 * i, r[i], 0, 8); }
 				for (int j = 0; j < 6; j++) for (int i = 0; i < n; i++) {
 					Array.Copy(a, b, 8); Array.Copy(r[i], 0, b, 8, 8);
-					vj.J(b, encKeys, rounds);
+					AesBlockCipher.J(b, encKeys, rounds);
 					long t = (long)n * j + i + 1;
 					Array.Copy(b, a, 8);
 					for (int k = 0; k < 8; k++) a[7 - k] ^= (byte)(t >> (8 * k));
@@ -289,7 +289,7 @@ namespace CloudStorage {
 				long t = (long)n * j + i + 1;
 				for (int k = 0; k < 8; k++) a[7 - k] ^= (byte)(t >> (8 * k));
 				Array.Copy(a, b, 8); Array.Copy(r[i], 0, b, 8, 8);
-				vj.p(b, decKeys, rounds);
+				AesBlockCipher.p(b, decKeys, rounds);
 				Array.Copy(b, a, 8);
 				Array.Copy(b, 8, r[i], 0, 8);
 			}

@@ -347,7 +347,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Cipher and hash helpers of the transfer encryption (TransferBase).</summary>
-	internal static class Aj {
+	internal static class TransferCrypto {
 		public static void f(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
 		public static void R(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
 		/// <summary>Sets the key from raw chars (one byte each).</summary>

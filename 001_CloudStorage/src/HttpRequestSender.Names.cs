@@ -557,7 +557,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The response phases that the HTTP/2 request waits for.</summary>
-	internal static class ug {
+	internal static class ResponsePhases {
 		/// <summary>The response is complete.</summary>
 		public const int gbr = 4;
 	}

@@ -4,15 +4,15 @@ using System.Globalization;
 using System.Text;
 
 namespace CloudStorage {
-	/// <summary>A node of mbb's JSON tree: its name (XChildName) and text (XChildXText).</summary>
-	internal sealed class mqZ {
+	/// <summary>A node of JsonComponent's JSON tree: its name (XChildName) and text (XChildXText).</summary>
+	internal sealed class JsonTreeNode {
 		internal readonly string Name;
 		internal readonly char Kind; // o object, a array, s string, n number/true/false/null
 		internal string Text = "";
 		internal string Raw = "";
-		internal mqZ Parent;
-		internal readonly List<mqZ> Children = new List<mqZ>();
-		internal mqZ(string name, char kind) { Name = name; Kind = kind; }
+		internal JsonTreeNode Parent;
+		internal readonly List<JsonTreeNode> Children = new List<JsonTreeNode>();
+		internal JsonTreeNode(string name, char kind) { Name = name; Kind = kind; }
 		/// <summary>The name ("json" for the document, the member name, or "[i]" for an array item).</summary>
 		public string p() { return Name; }
 		/// <summary>The text: a string unquoted, a number, true, false or null as written, an object or array as JSON.</summary>
@@ -22,19 +22,19 @@ namespace CloudStorage {
 	/// <summary>The sync family's JSON component: a writer that builds a request body (objects, arrays, typed
 	/// values: 0/1 raw JSON, 2 string, 3 number, 4 true/false, 5 null) and a reader that parses a response
 	/// into a tree and moves over it by path ("/json", "/json/name", "/json/items/[2]/id", ".." for the parent).</summary>
-	internal sealed class mbb {
+	internal sealed class JsonComponent {
 		private readonly object owner, context;
 		private readonly StringBuilder output = new StringBuilder();
 		private readonly Stack<bool> first = new Stack<bool>();
 		private string pendingName;
 		private readonly StringBuilder input = new StringBuilder();
-		private mqZ root, current;
+		private JsonTreeNode root, current;
 		private bool buildTree = true;
 		private int valueMode = 3;
 		private string text;
 		private int pos;
 
-		public mbb(object owner, object context) { this.owner = owner; this.context = context; }
+		public JsonComponent(object owner, object context) { this.owner = owner; this.context = context; }
 
 		/// <summary>Back to an empty writer and reader.</summary>
 		public void jj() { output.Clear(); first.Clear(); pendingName = null; input.Clear(); root = current = null; }
@@ -91,16 +91,16 @@ namespace CloudStorage {
 		public void jI() {
 			text = input.ToString();
 			pos = 0;
-			mqZ doc = Read("json");
+			JsonTreeNode doc = Read("json");
 			Skip();
 			if (pos < text.Length) throw new ServiceException(303, "Invalid JSON: unexpected text at offset " + pos + ".");
 			root = current = doc;
 		}
 		public void Parse() { jI(); }
 
-		private mqZ Find(string path) {
+		private JsonTreeNode Find(string path) {
 			if (root == null || string.IsNullOrEmpty(path)) return null;
-			mqZ node = path.StartsWith("/") ? null : current;
+			JsonTreeNode node = path.StartsWith("/") ? null : current;
 			foreach (string step in path.Split(new[] { '/' }, StringSplitOptions.RemoveEmptyEntries)) {
 				if (node == null) { if (step != "json") return null; node = root; continue; }
 				if (step == ".") continue;
@@ -108,8 +108,8 @@ namespace CloudStorage {
 				int bracket = step.IndexOf('[');
 				string name = bracket >= 0 ? step.Substring(0, bracket) : step;
 				if (name.Length > 0) {
-					mqZ found = null;
-					foreach (mqZ c in node.Children) if (c.Name == name) { found = c; break; }
+					JsonTreeNode found = null;
+					foreach (JsonTreeNode c in node.Children) if (c.Name == name) { found = c; break; }
 					node = found;
 					if (node == null) return null;
 				}
@@ -126,24 +126,24 @@ namespace CloudStorage {
 		/// <summary>Moves to the node at path; throws when there is none.</summary>
 		public void M(string path) {
 			if (root == null) throw new ServiceException(210, "No JSON document has been parsed.");
-			mqZ node = Find(path);
+			JsonTreeNode node = Find(path);
 			if (node == null) throw new ServiceException(207, "Invalid JSON path: " + path);
 			current = node;
 		}
 		public void SelectPath(string path) { M(path); }
 		/// <summary>Moves to path when it exists.</summary>
-		public bool T(string path) { mqZ node = Find(path); if (node == null) return false; current = node; return true; }
+		public bool T(string path) { JsonTreeNode node = Find(path); if (node == null) return false; current = node; return true; }
 		/// <summary>True when path names a node (the current node stays).</summary>
 		public bool p(string path) { return Find(path) != null; }
 		/// <summary>The current node's path.</summary>
 		public string p() {
 			if (current == null) return "";
 			string path = "";
-			for (mqZ n = current; n != null; n = n.Parent)
+			for (JsonTreeNode n = current; n != null; n = n.Parent)
 				path = "/" + (n.Parent != null && n.Parent.Kind == 'a' ? "[" + (n.Parent.Children.IndexOf(n) + 1) + "]" : n.Name) + path;
 			return path;
 		}
-		public ObjectList M() { ObjectList list = new ObjectList(); if (current != null) foreach (mqZ c in current.Children) list.Add(c); return list; }
+		public ObjectList M() { ObjectList list = new ObjectList(); if (current != null) foreach (JsonTreeNode c in current.Children) list.Add(c); return list; }
 		public int H() { return current == null ? 0 : current.Children.Count; }
 		public string C() { return current == null ? "" : current.Name; }
 		/// <summary>The parent's name.</summary>
@@ -158,37 +158,37 @@ namespace CloudStorage {
 			if (pos >= text.Length || text[pos] != c) throw new ServiceException(303, "Invalid JSON: '" + c + "' expected at offset " + pos + ".");
 			pos++;
 		}
-		private mqZ Read(string name) {
+		private JsonTreeNode Read(string name) {
 			Skip();
 			if (pos >= text.Length) throw new ServiceException(303, "Invalid JSON: unexpected end of text.");
 			int start = pos;
 			char c = text[pos];
-			mqZ node;
+			JsonTreeNode node;
 			if (c == '{') {
-				node = new mqZ(name, 'o'); pos++; Skip();
+				node = new JsonTreeNode(name, 'o'); pos++; Skip();
 				if (pos < text.Length && text[pos] == '}') pos++;
 				else for (;;) {
 					Skip();
 					string key = ReadString();
 					Expect(':');
-					mqZ child = Read(key); child.Parent = node; node.Children.Add(child);
+					JsonTreeNode child = Read(key); child.Parent = node; node.Children.Add(child);
 					Skip();
 					if (pos < text.Length && text[pos] == ',') { pos++; continue; }
 					Expect('}'); break;
 				}
 			} else if (c == '[') {
-				node = new mqZ(name, 'a'); pos++; Skip();
+				node = new JsonTreeNode(name, 'a'); pos++; Skip();
 				if (pos < text.Length && text[pos] == ']') pos++;
 				else for (int i = 1; ; i++) {
-					mqZ child = Read("[" + i + "]"); child.Parent = node; node.Children.Add(child);
+					JsonTreeNode child = Read("[" + i + "]"); child.Parent = node; node.Children.Add(child);
 					Skip();
 					if (pos < text.Length && text[pos] == ',') { pos++; continue; }
 					Expect(']'); break;
 				}
 			} else if (c == '"') {
-				node = new mqZ(name, 's'); node.Text = ReadString();
+				node = new JsonTreeNode(name, 's'); node.Text = ReadString();
 			} else {
-				node = new mqZ(name, 'n');
+				node = new JsonTreeNode(name, 'n');
 				while (pos < text.Length && "{}[],:".IndexOf(text[pos]) < 0 && !char.IsWhiteSpace(text[pos])) pos++;
 				node.Text = text.Substring(start, pos - start);
 				if (node.Text.Length == 0) throw new ServiceException(303, "Invalid JSON: unexpected '" + c + "' at offset " + start + ".");

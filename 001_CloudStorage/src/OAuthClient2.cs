@@ -5,7 +5,7 @@ namespace CloudStorage {
 	/// Wraps the OAuth client. It copies profile settings in, fetches a token, and forwards log,
 	/// error and SSL events to the authorizer with an "[OAuth] " prefix.
 	/// </summary>
-	internal sealed class OAuthClient2 : mZA {
+	internal sealed class OAuthClient2 : OAuthCore {
 		private IAuthorizer authorizer;
 		private ClientProfile profile;
 		private string accessToken;

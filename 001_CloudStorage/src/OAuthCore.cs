@@ -10,7 +10,7 @@ namespace CloudStorage {
 	/// at the token endpoint (application/x-www-form-urlencoded POST, JSON answer). Grant types: 0 the code from
 	/// the browser through the local web server, 1 a code already given, 2 client credentials, 3 password. The
 	/// short names are the ones OAuthClient2 and ClientProfile call.</summary>
-	internal class mZA : IAuthorizer {
+	internal class OAuthCore : IAuthorizer {
 		public string ClientId = "", ClientSecret = "", ServerAuthURL = "", ServerTokenURL = "", AuthorizationScope = "";
 		public string RedirectURI = "", WebServerHost = "127.0.0.1";
 		private string state = "", codeVerifier = "", accessToken = "", refreshToken = "", tokenType = "";
@@ -98,7 +98,7 @@ namespace CloudStorage {
 			return server;
 		}
 
-		public mZA(object owner, object context) : base(context ?? owner) { }
+		public OAuthCore(object owner, object context) : base(context ?? owner) { }
 
 		/// <summary>Back to no token, no PKCE, S256 challenges.</summary>
 		public virtual void OA() {

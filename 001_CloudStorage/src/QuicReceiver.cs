@@ -83,7 +83,7 @@ namespace CloudStorage
 
 		public SentPacketInfo DequeueFirstAckEliciting()
 		{
-			CZ.PacketNode node;
+			KeyOrderedList.PacketNode node;
 			node = this.SentPackets.C();
 			while (node != null)
 			{
@@ -107,7 +107,7 @@ namespace CloudStorage
 		public ObjectList2 DetectAckedPackets(AckFrame2 p)
 		{
 			this.ackedPackets.Clear();
-			CZ.PacketNode node;
+			KeyOrderedList.PacketNode node;
 			node = this.SentPackets.C();
 			if (node == null)
 			{
@@ -121,8 +121,8 @@ namespace CloudStorage
 				long rangeEnd = p.AckRanges[i + 1];
 				if (pO1.W <= rangeEnd && !(pO1.W < rangeStart))
 				{
-					CZ.PacketNode first = node;
-					CZ.PacketNode last = node;
+					KeyOrderedList.PacketNode first = node;
+					KeyOrderedList.PacketNode last = node;
 					while (node != null && !(pO1.W > rangeEnd))
 					{
 						this.ackedPackets.Add((object)pO1);
@@ -162,11 +162,11 @@ namespace CloudStorage
 			long timeThreshold = (long)(PacketNumberSpace.TimeThreshold * Math.Max(this.sendManager.congestionController.C(), this.sendManager.congestionController.J()));
 			timeThreshold = Math.Max(timeThreshold, 1L);
 			long lossTime = MonotonicClock.v() - timeThreshold;
-			CZ.PacketNode node;
+			KeyOrderedList.PacketNode node;
 			node = this.SentPackets.C();
 			while (node != null)
 			{
-				CZ.PacketNode pO1 = node;
+				KeyOrderedList.PacketNode pO1 = node;
 				SentPacketInfo pV = (SentPacketInfo)pO1.v;
 				node = node.p;
 				if (pV.W > this.LargestAcked)
@@ -215,11 +215,11 @@ namespace CloudStorage
 		public ObjectList2 TakePacketsForStream(long l)
 		{
 			ObjectList2 involved = new ObjectList2();
-			CZ.PacketNode node;
+			KeyOrderedList.PacketNode node;
 			node = this.SentPackets.C();
 			while (node != null)
 			{
-				CZ.PacketNode pO1 = node;
+				KeyOrderedList.PacketNode pO1 = node;
 				node = node.p;
 				SentPacketInfo pV = (SentPacketInfo)pO1.v;
 				ObjectList2 x1 = pV.v().x();

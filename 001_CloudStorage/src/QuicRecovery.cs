@@ -140,7 +140,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A list of values kept in ascending order of a long key, walked node by node.</summary>
-	internal class CZ {
+	internal class KeyOrderedList {
 		/// <summary>One entry: v the value, p the next node (null at the end).</summary>
 		internal sealed class PacketNode {
 			internal object v;
@@ -190,6 +190,6 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The sent packets of one packet number space awaiting acknowledgement, by packet number.</summary>
-	internal sealed class SentPacketLinkedList : CZ {
+	internal sealed class SentPacketLinkedList : KeyOrderedList {
 	}
 }

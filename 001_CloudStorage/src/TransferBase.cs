@@ -392,13 +392,13 @@ namespace CloudStorage {
       try {
         if (CachedHash == null || !algorithm.Equals(CachedHashName)) {
           if (CharsetHolder.awi) {
-            CachedHash = Aj.p(algorithm, 2);
+            CachedHash = TransferCrypto.p(algorithm, 2);
           }
           else if (this.UsePlatformHash) {
-            CachedHash = Aj.p(algorithm, 3);
+            CachedHash = TransferCrypto.p(algorithm, 3);
           }
           else {
-            CachedHash = Aj.p(algorithm, 1);
+            CachedHash = TransferCrypto.p(algorithm, 1);
           }
           CachedHashName = algorithm;
         }
@@ -468,31 +468,31 @@ namespace CloudStorage {
       try {
         switch (algorithm) {
           case 0:
-            return Aj.T("aes");
+            return TransferCrypto.T("aes");
           case 3:
-            return Aj.T("des");
+            return TransferCrypto.T("des");
           case 4:
-            return Aj.T("idea");
+            return TransferCrypto.T("idea");
           case 5:
-            return Aj.T("rc2");
+            return TransferCrypto.T("rc2");
           case 6:
-            return Aj.T("rc4");
+            return TransferCrypto.T("rc4");
           case 11:
-            return Aj.T("chacha20");
+            return TransferCrypto.T("chacha20");
           case 8:
-            return Aj.T("3des");
+            return TransferCrypto.T("3des");
           case 1:
-            return Aj.T("blowfish");
+            return TransferCrypto.T("blowfish");
           case 9:
-            return Aj.T("twofish");
+            return TransferCrypto.T("twofish");
           case 2:
-            return Aj.T("cast5");
+            return TransferCrypto.T("cast5");
           case 7:
-            return Aj.T("xxtea");
+            return TransferCrypto.T("xxtea");
           case 10:
-            return Aj.T("Rijndael");
+            return TransferCrypto.T("Rijndael");
           case 12:
-            return Aj.T("salsa20");
+            return TransferCrypto.T("salsa20");
           default:
             throw new ApiException(601, "Unsupported algorithm");
         }
@@ -523,8 +523,8 @@ namespace CloudStorage {
 
       // Initialize encryption mechanism.
       System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-      Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-      Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+      TransferCrypto.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
+      TransferCrypto.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
 
       closeInput = true;
       closeOutput = true;
@@ -584,8 +584,8 @@ namespace CloudStorage {
       TextBuffer2 iv = new TextBuffer2();
       DeriveKeyAndIv(key, iv);
       try {
-        Aj.M(cryptor, iv.GetText());
-        Aj.H(cryptor, key.GetText());
+        TransferCrypto.M(cryptor, iv.GetText());
+        TransferCrypto.H(cryptor, key.GetText());
       }
       catch (CryptographicException) {
         throw new ApiException(2801, "Error when generating Key and IV.");
@@ -615,7 +615,7 @@ namespace CloudStorage {
               int numOutBytes = 0;
               transformedBuffer.l();
 
-              int blockSizeBytes = Aj.H(cryptor) / 8;
+              int blockSizeBytes = TransferCrypto.H(cryptor) / 8;
               chunkMode = encrypt ? 2 : 3;
               pendingBuffer.J(fileBytes, bytesRead);
               if (streamCipher) {
@@ -699,8 +699,8 @@ namespace CloudStorage {
       }
       try {
         System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-        Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-        Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+        TransferCrypto.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
+        TransferCrypto.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
         return cryptor.CreateDecryptor(TextFormat.RawBytes(key.GetText()), TextFormat.RawBytes(iv.GetText()));
       }
       catch (System.Exception ex) {
@@ -719,8 +719,8 @@ namespace CloudStorage {
         }
         try {
           System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-          int keyLength = Aj.v(cryptor) / 8;
-          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, Aj.H(cryptor));
+          int keyLength = TransferCrypto.v(cryptor) / 8;
+          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, TransferCrypto.H(cryptor));
           byte[] keyBytes = new byte[keyLength];
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
@@ -729,8 +729,8 @@ namespace CloudStorage {
             derivation.J(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
-            byte[] salt = Aj.T("sha256", EncryptionPasswordBuffer.GetText());
-            byte[] derived = Aj.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
+            byte[] salt = TransferCrypto.T("sha256", EncryptionPasswordBuffer.GetText());
+            byte[] derived = TransferCrypto.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
             Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
             Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
           }

@@ -4,13 +4,13 @@ namespace CloudStorage {
 	/// response by path through ContentWriter.
 	/// </summary>
 	internal abstract class TreeNodeBase : GlacierRequestBase {
-		protected internal mbb HeaderWriter;
-		protected internal mbb ContentWriter;
+		protected internal JsonComponent HeaderWriter;
+		protected internal JsonComponent ContentWriter;
 		private TextBuffer buffer = new TextBuffer();
 
 		public TreeNodeBase(object owner, object context) : base(owner, context) {
-			HeaderWriter = new mbb(owner, context);
-			ContentWriter = new mbb(owner, context);
+			HeaderWriter = new JsonComponent(owner, context);
+			ContentWriter = new JsonComponent(owner, context);
 			this.InitializeWriters();
 		}
 
@@ -64,12 +64,12 @@ namespace CloudStorage {
 				if (setting.p()) {
 					int index = setting.v();
 					// An out-of-range index returns an empty string instead of throwing.
-					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).p();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).p();
 				}
 			} else if (setting.l("XChildXText")) {
 				if (setting.p()) {
 					int index = setting.v();
-					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).Z();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).Z();
 				}
 			} else if (setting.l("XElement")) {
 				if (setting.p()) return ElementName();
@@ -185,7 +185,7 @@ namespace CloudStorage {
 			try {
 				ObjectList nodes = ChildNodes();
 				for (int count = this.ChildCount(), i = 0; i < count; i++) {
-					values.q(((mqZ) nodes[i]).Z());
+					values.q(((JsonTreeNode) nodes[i]).Z());
 				}
 			} finally {
 				ContentWriter.C(savedState);

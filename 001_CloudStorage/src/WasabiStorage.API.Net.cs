@@ -2,18 +2,18 @@ using System;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-internal sealed class WasabiImpl : uv<uS, uN, uq> {
+internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, WasabiObjectEntry, WasabiPartEntry> {
   // constructor
   public WasabiImpl(object owner, object context) : base(owner, context, 3) {
     firstList = new ObjectList2();
     this.secondList = new ObjectList2();
     thirdList = new ObjectList2();
-    bucketCompliance = new yy();
-    objectCompliance = new yv();
+    bucketCompliance = new BucketComplianceSettings();
+    objectCompliance = new ObjectComplianceSettings();
     events = null;
-    // Events are raised only when the owner is a vg; otherwise the event overrides do nothing.
-    if (owner is vg)
-      events = (vg)owner;
+    // Events are raised only when the owner is an IWasabiEventSink; otherwise the event overrides do nothing.
+    if (owner is IWasabiEventSink)
+      events = (IWasabiEventSink)owner;
 
     Reset();
   }
@@ -25,16 +25,16 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
     objectCompliance.C();
   }
 
-  protected internal override uS Gf() {
-    return new uS();
+  protected internal override WasabiBucketEntry Gf() {
+    return new WasabiBucketEntry();
   }
 
-  protected internal override uN Gm() {
-    return new uN();
+  protected internal override WasabiObjectEntry Gm() {
+    return new WasabiObjectEntry();
   }
 
-  protected internal override uq GQ() {
-    return new uq();
+  protected internal override WasabiPartEntry GQ() {
+    return new WasabiPartEntry();
   }
 
   protected internal override ObjectList2 GX() {
@@ -50,20 +50,20 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   }
 
   // configuration options
-  public yy GetBucketCompliance() {
+  public BucketComplianceSettings GetBucketCompliance() {
     return bucketCompliance;
   }
 
-  public void SetBucketCompliance(yy value) {
+  public void SetBucketCompliance(BucketComplianceSettings value) {
     bucketCompliance = value;
   }
 
   // configuration options
-  public yv GetObjectCompliance() {
+  public ObjectComplianceSettings GetObjectCompliance() {
     return objectCompliance;
   }
 
-  public void SetObjectCompliance(yv value) {
+  public void SetObjectCompliance(ObjectComplianceSettings value) {
     objectCompliance = value;
   }
 
@@ -186,7 +186,7 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TextBuffer2 url = new TextBuffer2();
 
-    TT xml = new TT();
+    SimpleXmlWriter xml = new SimpleXmlWriter();
 
     e(htl.GetText(), path, url); // build api url
     AddHeader("compliance", "");
@@ -269,11 +269,11 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   private ObjectList2 firstList, secondList, thirdList;
 
   // subscriptions
-  private vg events;
+  private IWasabiEventSink events;
 
   // customizable state
-  private yy bucketCompliance;
-  private yv objectCompliance;
+  private BucketComplianceSettings bucketCompliance;
+  private ObjectComplianceSettings objectCompliance;
 }
 
 }  // namespace

@@ -5,14 +5,14 @@ using System.Text;
 using System.Threading.Tasks;
 
 // The types that WasabiStorage.API.Net.cs names and no file declares, written from
-// their uses there: uv<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
-// requests, the XML answer selected by path), its bucket/object/part entry records uS, uN, uq, the
-// owner's event sink vg, the compliance settings yy (bucket) and yv (object), and the XML writer TT.
+// their uses there: S3CompatibleClientBase<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
+// requests, the XML answer selected by path), its bucket/object/part entry records WasabiBucketEntry, WasabiObjectEntry, WasabiPartEntry, the
+// owner's event sink IWasabiEventSink, the compliance settings BucketComplianceSettings (bucket) and ObjectComplianceSettings (object), and the XML writer SimpleXmlWriter.
 namespace CloudStorage {
 	/// <summary>The base of an S3-compatible client: bucket (htl) and object URLs on the provider's endpoint,
 	/// requests signed with AWS Signature V4 from its credentials, the XML answers read by path (b, T, I, g),
 	/// and the bucket, object and part lists whose entries the client creates (Gf, Gm, GQ).</summary>
-	internal abstract class uv<TBucket, TObject, TPart> : XmlResponseBase {
+	internal abstract class S3CompatibleClientBase<TBucket, TObject, TPart> : XmlResponseBase {
 		/// <summary>The bucket the object calls work on.</summary>
 		protected internal readonly TextBuffer2 htl = new TextBuffer2();
 		/// <summary>A rename may replace an object that is there (OverwriteOnRename).</summary>
@@ -21,7 +21,7 @@ namespace CloudStorage {
 		private readonly RequestSigner signer;
 		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
 
-		protected uv(object owner, object context, int provider) : base(owner, context) {
+		protected S3CompatibleClientBase(object owner, object context, int provider) : base(owner, context) {
 			this.provider = provider;
 			signer = new RequestSigner(this);
 		}
@@ -150,20 +150,20 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A bucket of the bucket list.</summary>
-	internal sealed class uS { }
+	internal sealed class WasabiBucketEntry { }
 	/// <summary>An object of the object list.</summary>
-	internal sealed class uN { }
+	internal sealed class WasabiObjectEntry { }
 	/// <summary>A part of the part list of a multipart upload.</summary>
-	internal sealed class uq { }
+	internal sealed class WasabiPartEntry { }
 
 	/// <summary>The owner of a Wasabi client that takes its events.</summary>
-	internal interface vg {
+	internal interface IWasabiEventSink {
 		void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt);
 		void FirePartList(int partNumber, string eTag, string lastModified, long size, string uploadId, string key, string storageClass);
 	}
 
 	/// <summary>A bucket's compliance settings (BucketComplianceConfiguration).</summary>
-	internal sealed class yy {
+	internal sealed class BucketComplianceSettings {
 		private string status = "", lockTime = "", isLocked = "", conditionalHold = "", deleteAfterRetention = "";
 		private int retentionDays = -1;
 
@@ -192,7 +192,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>An object's compliance settings (ObjectComplianceConfiguration).</summary>
-	internal sealed class yv {
+	internal sealed class ObjectComplianceSettings {
 		private string retentionTime = "", conditionalHold = "", legalHold = "", sha256 = "";
 
 		/// <summary>Clears every setting.</summary>
@@ -211,7 +211,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Writes a small XML document: elements opened, text elements, elements closed.</summary>
-	internal sealed class TT {
+	internal sealed class SimpleXmlWriter {
 		private readonly StringBuilder text = new StringBuilder();
 		private string lastValue = "";
 

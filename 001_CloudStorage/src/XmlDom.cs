@@ -118,11 +118,11 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The steps of a path, split at a separator; empty steps are dropped.</summary>
-	internal sealed class mfN {
+	internal sealed class PathSteps {
 		private readonly string[] steps;
 		private int next;
 
-		public mfN(string text, string separator) {
+		public PathSteps(string text, string separator) {
 			steps = (text ?? "").Split(new[] { separator }, StringSplitOptions.RemoveEmptyEntries);
 		}
 
@@ -133,20 +133,20 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A compiled pattern.</summary>
-	internal sealed class mmu {
+	internal sealed class RegexPattern {
 		private readonly Regex regex;
 
-		public mmu(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
+		public RegexPattern(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
 
 		/// <summary>The first match in text.</summary>
-		public mmT C(string text) { return new mmT(regex.Match(text ?? "")); }
+		public RegexMatch C(string text) { return new RegexMatch(regex.Match(text ?? "")); }
 	}
 
-	/// <summary>A match of an mmu pattern: M() found, o(n) group text, S() moves to the next match.</summary>
-	internal sealed class mmT {
+	/// <summary>A match of a RegexPattern: M() found, o(n) group text, S() moves to the next match.</summary>
+	internal sealed class RegexMatch {
 		private Match match;
 
-		public mmT(Match match) { this.match = match; }
+		public RegexMatch(Match match) { this.match = match; }
 
 		public bool M() { return match.Success; }
 		public string o(int group) { return match.Groups[group].Value; }
@@ -225,7 +225,7 @@ namespace CloudStorage {
 		/// "." and "..". On an absolute path this element is the document root and the first step names it.
 		/// Returns null when a step finds nothing.
 		/// </summary>
-		public XmlNode e(mfN steps, bool absolute) {
+		public XmlNode e(PathSteps steps, bool absolute) {
 			XmlNode node = this;
 			bool first = absolute;
 			while (steps.q() && node != null) {

@@ -894,7 +894,7 @@ namespace CloudStorage {
         else {
           node = Current;
         }
-        mfN steps = new mfN(xpath, "/");
+        PathSteps steps = new PathSteps(xpath, "/");
         if (steps.q() && node != null) {
           node = node.e(steps, absolute);
         }
@@ -1320,7 +1320,7 @@ namespace CloudStorage {
         // AttributePattern yields name=value pairs from the instruction body. Group 1 is the name,
         // group 3 is the value, and the back-reference closes the value with the same quote that
         // opened it.
-        mmT match = AttributePattern.C(rest);
+        RegexMatch match = AttributePattern.C(rest);
         if (match.M()) {
           do {
             string name = match.o(1);
@@ -2840,12 +2840,12 @@ namespace CloudStorage {
         Array.Copy(CharClasses, 0, charClasses, 0, CharClasses.Length);
       }
     }
-    private static mmu AttributePattern;
+    private static RegexPattern AttributePattern;
     public static byte[] CharClasses;
     static XmlTextParser() {
       // Matches name=value. The value is either single-quoted, double-quoted or a bare run of word
       // characters. The lookbehinds pick the body that fits the opening quote.
-      AttributePattern = new mmu("(\\w*)=(\"|')?((?:(?<=')[^']*)|(?:(?<=\")[^\"]*)|[\\w]*)\\2?");
+      AttributePattern = new RegexPattern("(\\w*)=(\"|')?((?:(?<=')[^']*)|(?:(?<=\")[^\"]*)|[\\w]*)\\2?");
       // Static table indexed by UTF-16 code unit. Bit 1 is whitespace (space, tab, LF, CR, form
       // feed). Bits 2 and 4 mark the NameStartChar ranges of XML 1.0, and the later loops add bit
       // 4 only, for the NameChar extras: '-', '.', digits, U+00B7, combining marks and U+203F to

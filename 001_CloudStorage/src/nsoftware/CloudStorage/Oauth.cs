@@ -1,5 +1,5 @@
 // Oauth component of the cloud library, with the members the program calls. Its settings live in the sync
-// family's OAuth core (mZA), which builds and checks the authorization URL. The interactive sign-in it would
+// family's OAuth core (OAuthCore), which builds and checks the authorization URL. The interactive sign-in it would
 // then run (a browser at that URL, the provider's consent, the code exchange at ServerTokenURL) is a sign-in
 // service: here a plain stand-in that grants a locally made token for an hour and makes no network call.
 using System;
@@ -13,7 +13,7 @@ namespace nsoftware.CloudStorage {
   }
 
   public class Oauth : Component {
-    readonly mZA core = new mZA(null, null);
+    readonly OAuthCore core = new OAuthCore(null, null);
 
     public Oauth() { }
     public Oauth(IContainer container) { container?.Add(this); }
