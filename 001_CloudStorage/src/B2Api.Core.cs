@@ -163,111 +163,111 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     {
       // Each name answers a read when a() is true and returns "" after a write. APIURL and
       // APIVersion have no write branch, so a write to them falls through to base.G.
-      if (request.H("APIURL") && request.a()) {
+      if (request.Matches("APIURL") && request.IsQuery()) {
         return apiUrl.GetText();
       }
 
-      if (request.H("APIVersion") && request.a()) {
+      if (request.Matches("APIVersion") && request.IsQuery()) {
         return "v2";
       }
 
-      if (request.H("ClientModifiedTime")) {
-        if (request.a()) {
+      if (request.Matches("ClientModifiedTime")) {
+        if (request.IsQuery()) {
           return sessionHeaders.GetText();
         }
 
         else {
-          sessionHeaders.Set(request.U());
+          sessionHeaders.Set(request.GetValue());
           return "";
         }
       }
 
-      if (request.H("DownloadAuthToken")) {
-        if (request.a()) {
+      if (request.Matches("DownloadAuthToken")) {
+        if (request.IsQuery()) {
           return cwn.GetText();
         }
-        cwn.Set(request.U());
+        cwn.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("DownloadURL")) {
-        if (request.a()) {
+      if (request.Matches("DownloadURL")) {
+        if (request.IsQuery()) {
           return cwo.GetText();
         }
-        cwo.Set(request.U());
+        cwo.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("FragmentSize")) {
-        if (request.a()) {
+      if (request.Matches("FragmentSize")) {
+        if (request.IsQuery()) {
           return GetFragmentSize().ToString()??"";
         }
-        SetFragmentSize(request.J());
+        SetFragmentSize(request.GetInt());
         return "";
       }
 
-      if (request.H("IfRevision")) {
-        if (request.a()) {
+      if (request.Matches("IfRevision")) {
+        if (request.IsQuery()) {
           return responseBody.GetText();
         }
-        responseBody.Set(request.U());
+        responseBody.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("ListWithMetadata")) {
-        if (request.a()) {
+      if (request.Matches("ListWithMetadata")) {
+        if (request.IsQuery()) {
           // Boolean settings read back as "True" or "False".
           return isFinished == true ? "True" : "False" ;
         }
-        isFinished = request.T();
+        isFinished = request.GetBool();
         return "";
       }
 
-      if (request.H("MaxAppKeyResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxAppKeyResults")) {
+        if (request.IsQuery()) {
           return GetMaxAppKeyResults().ToString()??"";
         }
-        SetMaxAppKeyResults(request.J());
+        SetMaxAppKeyResults(request.GetInt());
         return "";
       }
 
-      if (request.H("MaxPartResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxPartResults")) {
+        if (request.IsQuery()) {
           return GetMaxPartResults().ToString()??"";
         }
-        SetMaxPartResults(request.J());
+        SetMaxPartResults(request.GetInt());
         return "";
       }
 
-      if (request.H("MaxResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxResults")) {
+        if (request.IsQuery()) {
           return GetMaxResults().ToString()??"";
         }
-        SetMaxResults(request.J());
+        SetMaxResults(request.GetInt());
         return "";
       }
 
-      if (request.H("ResumableUploadState")) {
-        if (request.a()) {
+      if (request.Matches("ResumableUploadState")) {
+        if (request.IsQuery()) {
           return GetResumableUploadState();
         }
-        SetResumableUploadState(request.U());
+        SetResumableUploadState(request.GetValue());
         return "";
       }
 
-      if (request.H("SendMetadataOnCopy")) {
-        if (request.a()) {
+      if (request.Matches("SendMetadataOnCopy")) {
+        if (request.IsQuery()) {
           return isDirty == true ? "True" : "False" ;
         }
-        isDirty = request.T();
+        isDirty = request.GetBool();
         return "";
       }
 
-      if (request.H("SimpleUploadLimit")) {
-        if (request.a()) {
+      if (request.Matches("SimpleUploadLimit")) {
+        if (request.IsQuery()) {
           return GetSimpleUploadLimit().ToString()??"";
         }
-        SetSimpleUploadLimit(request.K());
+        SetSimpleUploadLimit(request.GetLong());
         return "";
       }
 

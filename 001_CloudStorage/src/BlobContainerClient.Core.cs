@@ -88,242 +88,242 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   /// </summary>
   protected internal override async Task<string> ExecuteRequestAsync(CommandRequest request)
   {
-    if (request.H("APIVersion")) {
-      if (request.a()) {
+    if (request.Matches("APIVersion")) {
+      if (request.IsQuery()) {
         return GetContainerName();
       }
-      SetContainerName(request.U());
+      SetContainerName(request.GetValue());
       return "";
     }
     // Read-only properties match only on reads. A write to one of them is not rejected here; it
     // falls through to the later handlers.
-    if (request.H("AppendedBlockCount") && request.a()) {
+    if (request.Matches("AppendedBlockCount") && request.IsQuery()) {
       return lastOffset.ToString();
     }
-    if (request.H("AutoAddBlocks")) {
-      if (request.a()) {
+    if (request.Matches("AutoAddBlocks")) {
+      if (request.IsQuery()) {
         return retryEnabled ? "True" : "False";
       }
-      retryEnabled = request.T();
+      retryEnabled = request.GetBool();
       return "";
     }
-    if (request.H("BlobAccessTier") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobAccessTier") && request.IsQuery()) {
+      int index = request.GetIndex();
       // Blob indexes are zero-based, so valid values run from 0 to blobs.Count - 1. Anything else
       // raises 605 before the list is touched.
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).C();
     }
-    if (request.H("BlobAccessTierChanged") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobAccessTierChanged") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).GetDescription();
     }
-    if (request.H("BlobAccessTierInferred") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobAccessTierInferred") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).IsActive() ? "True" : "False";
     }
-    if (request.H("BlobArchiveStatus") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobArchiveStatus") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).GetAuthor();
     }
     // The index is checked before read and write are told apart, so setting this value also needs
     // an existing blob index.
-    if (request.H("BlobCacheControl")) {
-      int index = request.H();
+    if (request.Matches("BlobCacheControl")) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       RequestContext blob = (RequestContext)blobs[index];
-      if (request.a()) {
+      if (request.IsQuery()) {
         return blob.GetCategory();
       }
-      blob.SetCategory(request.U());
+      blob.SetCategory(request.GetValue());
       return "";
     }
-    if (request.H("BlobContentLanguage")) {
-      int index = request.H();
+    if (request.Matches("BlobContentLanguage")) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       RequestContext blob = (RequestContext)blobs[index];
-      if (request.a()) {
+      if (request.IsQuery()) {
         return blob.GetLocale();
       }
-      blob.SetLocale(request.U());
+      blob.SetLocale(request.GetValue());
       return "";
     }
-    if (request.H("BlobRetentionDaysLeft") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobRetentionDaysLeft") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).GetIndex().ToString();
     }
-    if (request.H("BlobSoftDeleteTime") && request.a()) {
-      int index = request.H();
+    if (request.Matches("BlobSoftDeleteTime") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= blobs.Count) throw new ApiException(605, "Invalid index.");
       return ((RequestContext)blobs[index]).GetSuffix();
     }
-    if (request.H("BlockListStringSeparator")) {
-      if (request.a()) {
+    if (request.Matches("BlockListStringSeparator")) {
+      if (request.IsQuery()) {
         return blockListSeparator.GetText();
       }
-      blockListSeparator.Set(request.U());
+      blockListSeparator.Set(request.GetValue());
       return "";
     }
-    if (request.H("CopyId") && request.a()) {
+    if (request.Matches("CopyId") && request.IsQuery()) {
       return copyId.GetText();
     }
-    if (request.H("CopyProgress") && request.a()) {
+    if (request.Matches("CopyProgress") && request.IsQuery()) {
       return copyProgress.GetText();
     }
-    if (request.H("CopyStatus") && request.a()) {
+    if (request.Matches("CopyStatus") && request.IsQuery()) {
       return copyStatus.GetText();
     }
-    if (request.H("CopySourceURL")) {
-      if (request.a()) {
+    if (request.Matches("CopySourceURL")) {
+      if (request.IsQuery()) {
         return EncryptionIvBuffer.GetText();
       }
-      EncryptionIvBuffer.Set(request.U());
+      EncryptionIvBuffer.Set(request.GetValue());
       return "";
     }
-    if (request.H("CopyStatusDesc") && request.a()) {
+    if (request.Matches("CopyStatusDesc") && request.IsQuery()) {
       return copyStatusDescription.GetText();
     }
-    if (request.H("EncodeBlockIds")) {
-      if (request.a()) {
+    if (request.Matches("EncodeBlockIds")) {
+      if (request.IsQuery()) {
         return readOnlyMode ? "True" : "False";
       }
-      readOnlyMode = request.T();
+      readOnlyMode = request.GetBool();
       return "";
     }
-    if (request.H("Endpoint")) {
-      if (request.a()) {
+    if (request.Matches("Endpoint")) {
+      if (request.IsQuery()) {
         return GetEndpointSuffix();
       }
-      SetEndpointSuffix(request.U());
+      SetEndpointSuffix(request.GetValue());
       return "";
     }
-    if (request.H("IfMatch")) {
-      if (request.a()) {
+    if (request.Matches("IfMatch")) {
+      if (request.IsQuery()) {
         return ifMatch.GetText();
       }
-      ifMatch.Set(request.U());
+      ifMatch.Set(request.GetValue());
       return "";
     }
-    if (request.H("IncludeSnapshots")) {
-      if (request.a()) {
+    if (request.Matches("IncludeSnapshots")) {
+      if (request.IsQuery()) {
         return sharedKeyAuth ? "True" : "False";
       }
-      sharedKeyAuth = request.T();
+      sharedKeyAuth = request.GetBool();
       return "";
     }
-    if (request.H("IncludeSoftDeleted")) {
-      if (request.a()) {
+    if (request.Matches("IncludeSoftDeleted")) {
+      if (request.IsQuery()) {
         return allowAnonymous ? "True" : "False";
       }
-      allowAnonymous = request.T();
+      allowAnonymous = request.GetBool();
       return "";
     }
-    if (request.H("IncludeUncommittedBlobs")) {
-      if (request.a()) {
+    if (request.Matches("IncludeUncommittedBlobs")) {
+      if (request.IsQuery()) {
         return writeThrough ? "True" : "False";
       }
-      writeThrough = request.T();
+      writeThrough = request.GetBool();
       return "";
     }
-    if (request.H("LastStringToSign") && request.a()) {
+    if (request.Matches("LastStringToSign") && request.IsQuery()) {
       return requestSigner.r();
     }
-    if (request.H("LeaseBreakPeriod") && request.a()) {
+    if (request.Matches("LeaseBreakPeriod") && request.IsQuery()) {
       return resultCount.ToString();
     }
-    if (request.H("ListWithMetadata")) {
-      if (request.a()) {
+    if (request.Matches("ListWithMetadata")) {
+      if (request.IsQuery()) {
         return includeDeleted ? "True" : "False";
       }
-      includeDeleted = request.T();
+      includeDeleted = request.GetBool();
       return "";
     }
-    if (request.H("MaxResults")) {
-      if (request.a()) {
+    if (request.Matches("MaxResults")) {
+      if (request.IsQuery()) {
         return GetMaxResults().ToString();
       }
-      ValidateMaxResults(request.J());
+      ValidateMaxResults(request.GetInt());
       return "";
     }
-    if (request.H("PageRangeCleared") && request.a()) {
-      int index = request.H();
+    if (request.Matches("PageRangeCleared") && request.IsQuery()) {
+      int index = request.GetIndex();
       if (index < 0 || index >= pageRanges.Count) throw new ApiException(605, "Invalid index.");
       return ((ByteRange)pageRanges[index]).e() ? "True" : "False";
     }
-    if (request.H("Prefix") && request.a()) {
-      int index = request.H();
+    if (request.Matches("Prefix") && request.IsQuery()) {
+      int index = request.GetIndex();
       // Prefix indexes are bounded by prefixes.U(), not by a Count property.
       if (index < 0 || index >= prefixes.U()) throw new ApiException(605, "Invalid index.");
       return prefixes.U(index);
     }
-    if (request.H("PrefixCount") && request.a()) {
+    if (request.Matches("PrefixCount") && request.IsQuery()) {
       return prefixes.U().ToString();
     }
-    if (request.H("PreviousSnapshot")) {
-      if (request.a()) {
+    if (request.Matches("PreviousSnapshot")) {
+      if (request.IsQuery()) {
         return continuationToken.GetText();
       }
-      continuationToken.Set(request.U());
+      continuationToken.Set(request.GetValue());
       return "";
     }
-    if (request.H("SendMetadata")) {
-      if (request.a()) {
+    if (request.Matches("SendMetadata")) {
+      if (request.IsQuery()) {
         return copyOverwrite ? "True" : "False";
       }
-      copyOverwrite = request.T();
+      copyOverwrite = request.GetBool();
       return "";
     }
-    if (request.H("SendMetadataOnCopy")) {
-      if (request.a()) {
+    if (request.Matches("SendMetadataOnCopy")) {
+      if (request.IsQuery()) {
         return deleteSnapshots ? "True" : "False";
       }
-      deleteSnapshots = request.T();
+      deleteSnapshots = request.GetBool();
       return "";
     }
-    if (request.H("SendMetadataOnPutBlockList")) {
-      if (request.a()) {
+    if (request.Matches("SendMetadataOnPutBlockList")) {
+      if (request.IsQuery()) {
         return allowBlobOverwrite ? "True" : "False";
       }
-      allowBlobOverwrite = request.T();
+      allowBlobOverwrite = request.GetBool();
       return "";
     }
-    if (request.H("SendMetadataOnSnapshot")) {
-      if (request.a()) {
+    if (request.Matches("SendMetadataOnSnapshot")) {
+      if (request.IsQuery()) {
         return isSnapshot ? "True" : "False";
       }
-      isSnapshot = request.T();
+      isSnapshot = request.GetBool();
       return "";
     }
-    if (request.H("SharedAccessSignature")) {
-      if (request.a()) {
+    if (request.Matches("SharedAccessSignature")) {
+      if (request.IsQuery()) {
         return etagCondition.GetText();
       }
-      etagCondition.Set(request.U());
+      etagCondition.Set(request.GetValue());
       return "";
     }
-    if (request.H("SimpleUploadLimit")) {
-      if (request.a()) {
+    if (request.Matches("SimpleUploadLimit")) {
+      if (request.IsQuery()) {
         return GetSimpleUploadLimit().ToString();
       }
-      SetSimpleUploadLimit(request.K());
+      SetSimpleUploadLimit(request.GetLong());
       return "";
     }
-    if (request.H("StorePrefixList")) {
-      if (request.a()) {
+    if (request.Matches("StorePrefixList")) {
+      if (request.IsQuery()) {
         return GetUseSharedAccess() ? "True" : "False";
       }
-      SetUseSharedAccess(request.T());
+      SetUseSharedAccess(request.GetBool());
       return "";
     }
-    if (request.H("DateFormat")) {
-      if (request.a()) {
+    if (request.Matches("DateFormat")) {
+      if (request.IsQuery()) {
         return dateFormat.GetText();
       }
-      dateFormat.Set(request.U());
+      dateFormat.Set(request.GetValue());
       return "";
     }
     // Credential properties are answered by the credentials object and never reach the base class.
@@ -332,7 +332,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     }
     // A LogLevel write goes to the credentials object and then also continues to the base class,
     // so both receive it.
-    if (request.H("LogLevel") && !request.a()) {
+    if (request.Matches("LogLevel") && !request.IsQuery()) {
       await credentials.p(request);
     }
     return await base.ExecuteBaseRequestAsync(request);

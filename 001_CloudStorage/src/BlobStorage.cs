@@ -337,133 +337,133 @@ namespace CloudStorage {
 		/// OAuth client, and after that to the base class.
 		/// </summary>
 		protected internal override string VX (ConfigLine setting) {
-			if (setting.l ("APIVersion")) {
-				if (setting.p ()) return GetApiVersion ();
-				SetApiVersion (setting.e ());
-			} else if (setting.l ("AppendedBlockCount") && setting.p ()) {
+			if (setting.Is ("APIVersion")) {
+				if (setting.IsGet ()) return GetApiVersion ();
+				SetApiVersion (setting.GetValue ());
+			} else if (setting.Is ("AppendedBlockCount") && setting.IsGet ()) {
 				return appendedBlockCount.ToString () ?? "";
-			} else if (setting.l ("AutoAddBlocks")) {
-				if (setting.p ()) return autoAddBlocks ? "True" : "False";
-				autoAddBlocks = setting.g ();
-			} else if (setting.l ("BlobAccessTier") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("AutoAddBlocks")) {
+				if (setting.IsGet ()) return autoAddBlocks ? "True" : "False";
+				autoAddBlocks = setting.BoolValue ();
+			} else if (setting.Is ("BlobAccessTier") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).r ();
-			} else if (setting.l ("BlobAccessTierChanged") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobAccessTierChanged") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).n ();
-			} else if (setting.l ("BlobAccessTierInferred") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobAccessTierInferred") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).g () ? "True" : "False";
-			} else if (setting.l ("BlobArchiveStatus") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobArchiveStatus") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).U ();
-			} else if (setting.l ("BlobCacheControl")) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobCacheControl")) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.p ()) return item.M ();
-				item.K (setting.e ());
-			} else if (setting.l ("BlobContentLanguage")) {
-				int index = setting.v ();
+				if (setting.IsGet ()) return item.M ();
+				item.K (setting.GetValue ());
+			} else if (setting.Is ("BlobContentLanguage")) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.p ()) return item.Y ();
-				item.D (setting.e ());
-			} else if (setting.l ("BlobRetentionDaysLeft") && setting.p ()) {
-				int index = setting.v ();
+				if (setting.IsGet ()) return item.Y ();
+				item.D (setting.GetValue ());
+			} else if (setting.Is ("BlobRetentionDaysLeft") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).LE ().ToString () ?? "";
-			} else if (setting.l ("BlobSoftDeleteTime") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobSoftDeleteTime") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).LV ();
-			} else if (setting.l ("BlockListStringSeparator")) {
-				if (setting.p ()) return blockListSeparator.GetText ();
-				blockListSeparator.Set (setting.e ());
-			} else if (setting.l ("CopyId") && setting.p ()) {
+			} else if (setting.Is ("BlockListStringSeparator")) {
+				if (setting.IsGet ()) return blockListSeparator.GetText ();
+				blockListSeparator.Set (setting.GetValue ());
+			} else if (setting.Is ("CopyId") && setting.IsGet ()) {
 				return this.copyId.GetText ();
-			} else if (setting.l ("CopyProgress") && setting.p ()) {
+			} else if (setting.Is ("CopyProgress") && setting.IsGet ()) {
 				return copyProgress.GetText ();
-			} else if (setting.l ("CopyStatus") && setting.p ()) {
+			} else if (setting.Is ("CopyStatus") && setting.IsGet ()) {
 				return this.copyStatus.GetText ();
-			} else if (setting.l ("CopySourceURL")) {
-				if (setting.p ()) return copySourceUrl.GetText ();
-				copySourceUrl.Set (setting.e ());
-			} else if (setting.l ("CopyStatusDesc") && setting.p ()) {
+			} else if (setting.Is ("CopySourceURL")) {
+				if (setting.IsGet ()) return copySourceUrl.GetText ();
+				copySourceUrl.Set (setting.GetValue ());
+			} else if (setting.Is ("CopyStatusDesc") && setting.IsGet ()) {
 				return copyStatusDesc.GetText ();
-			} else if (setting.l ("EncodeBlockIds")) {
-				if (setting.p ()) return this.encodeBlockIds ? "True" : "False";
-				this.encodeBlockIds = setting.g ();
-			} else if (setting.l ("Endpoint")) {
-				if (setting.p ()) return GetEndpoint ();
-				this.SetEndpoint (setting.e ());
-			} else if (setting.l ("IfMatch")) {
-				if (setting.p ()) return ifMatch.GetText ();
-				ifMatch.Set (setting.e ());
-			} else if (setting.l ("IncludeSnapshots")) {
-				if (setting.p ()) return includeSnapshots ? "True" : "False";
-				includeSnapshots = setting.g ();
-			} else if (setting.l ("IncludeSoftDeleted")) {
-				if (setting.p ()) return includeSoftDeleted ? "True" : "False";
-				includeSoftDeleted = setting.g ();
-			} else if (setting.l ("IncludeUncommittedBlobs")) {
-				if (setting.p ()) return includeUncommittedBlobs ? "True" : "False";
-				includeUncommittedBlobs = setting.g ();
-			} else if (setting.l ("LastStringToSign") && setting.p ()) {
+			} else if (setting.Is ("EncodeBlockIds")) {
+				if (setting.IsGet ()) return this.encodeBlockIds ? "True" : "False";
+				this.encodeBlockIds = setting.BoolValue ();
+			} else if (setting.Is ("Endpoint")) {
+				if (setting.IsGet ()) return GetEndpoint ();
+				this.SetEndpoint (setting.GetValue ());
+			} else if (setting.Is ("IfMatch")) {
+				if (setting.IsGet ()) return ifMatch.GetText ();
+				ifMatch.Set (setting.GetValue ());
+			} else if (setting.Is ("IncludeSnapshots")) {
+				if (setting.IsGet ()) return includeSnapshots ? "True" : "False";
+				includeSnapshots = setting.BoolValue ();
+			} else if (setting.Is ("IncludeSoftDeleted")) {
+				if (setting.IsGet ()) return includeSoftDeleted ? "True" : "False";
+				includeSoftDeleted = setting.BoolValue ();
+			} else if (setting.Is ("IncludeUncommittedBlobs")) {
+				if (setting.IsGet ()) return includeUncommittedBlobs ? "True" : "False";
+				includeUncommittedBlobs = setting.BoolValue ();
+			} else if (setting.Is ("LastStringToSign") && setting.IsGet ()) {
 				return signer.n ();
-			} else if (setting.l ("LeaseBreakPeriod") && setting.p ()) {
+			} else if (setting.Is ("LeaseBreakPeriod") && setting.IsGet ()) {
 				return leaseBreakPeriod.ToString () ?? "";
-			} else if (setting.l ("ListWithMetadata")) {
-				if (setting.p ()) return listWithMetadata ? "True" : "False";
-				listWithMetadata = setting.g ();
-			} else if (setting.l ("MaxResults")) {
-				if (setting.p ()) return GetMaxResults ().ToString () ?? "";
-				this.SetMaxResults (setting.W ());
-			} else if (setting.l ("PageRangeCleared") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("ListWithMetadata")) {
+				if (setting.IsGet ()) return listWithMetadata ? "True" : "False";
+				listWithMetadata = setting.BoolValue ();
+			} else if (setting.Is ("MaxResults")) {
+				if (setting.IsGet ()) return GetMaxResults ().ToString () ?? "";
+				this.SetMaxResults (setting.IntValue ());
+			} else if (setting.Is ("PageRangeCleared") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < pageRanges.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
-			} else if (setting.l ("Prefix") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("Prefix") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < this.prefixList.x ())) throw new ServiceException (605, "Invalid index.");
 				return this.prefixList.H (index);
-			} else if (setting.l ("PrefixCount") && setting.p ()) {
+			} else if (setting.Is ("PrefixCount") && setting.IsGet ()) {
 				return this.prefixList.x ().ToString () ?? "";
-			} else if (setting.l ("PreviousSnapshot")) {
-				if (setting.p ()) return previousSnapshot.GetText ();
-				previousSnapshot.Set (setting.e ());
-			} else if (setting.l ("SendMetadata")) {
-				if (setting.p ()) return sendMetadata ? "True" : "False";
-				sendMetadata = setting.g ();
-			} else if (setting.l ("SendMetadataOnCopy")) {
-				if (setting.p ()) return sendMetadataOnCopy ? "True" : "False";
-				sendMetadataOnCopy = setting.g ();
-			} else if (setting.l ("SendMetadataOnPutBlockList")) {
-				if (setting.p ()) return sendMetadataOnPutBlockList ? "True" : "False";
-				sendMetadataOnPutBlockList = setting.g ();
-			} else if (setting.l ("SendMetadataOnSnapshot")) {
-				if (setting.p ()) return sendMetadataOnSnapshot ? "True" : "False";
-				sendMetadataOnSnapshot = setting.g ();
-			} else if (setting.l ("SharedAccessSignature")) {
-				if (setting.p ()) return sharedAccessSignature.GetText ();
-				sharedAccessSignature.Set (setting.e ());
-			} else if (setting.l ("SimpleUploadLimit")) {
-				if (setting.p ()) return GetSimpleUploadLimit ().ToString () ?? "";
-				this.SetSimpleUploadLimit (setting.a ());
-			} else if (setting.l ("StorePrefixList")) {
-				if (setting.p ()) return GetStorePrefixList () ? "True" : "False";
-				this.SetStorePrefixList (setting.g ());
-			} else if (setting.l ("DateFormat")) {
-				if (setting.p ()) return dateFormat.GetText ();
-				dateFormat.Set (setting.e ());
+			} else if (setting.Is ("PreviousSnapshot")) {
+				if (setting.IsGet ()) return previousSnapshot.GetText ();
+				previousSnapshot.Set (setting.GetValue ());
+			} else if (setting.Is ("SendMetadata")) {
+				if (setting.IsGet ()) return sendMetadata ? "True" : "False";
+				sendMetadata = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnCopy")) {
+				if (setting.IsGet ()) return sendMetadataOnCopy ? "True" : "False";
+				sendMetadataOnCopy = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnPutBlockList")) {
+				if (setting.IsGet ()) return sendMetadataOnPutBlockList ? "True" : "False";
+				sendMetadataOnPutBlockList = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnSnapshot")) {
+				if (setting.IsGet ()) return sendMetadataOnSnapshot ? "True" : "False";
+				sendMetadataOnSnapshot = setting.BoolValue ();
+			} else if (setting.Is ("SharedAccessSignature")) {
+				if (setting.IsGet ()) return sharedAccessSignature.GetText ();
+				sharedAccessSignature.Set (setting.GetValue ());
+			} else if (setting.Is ("SimpleUploadLimit")) {
+				if (setting.IsGet ()) return GetSimpleUploadLimit ().ToString () ?? "";
+				this.SetSimpleUploadLimit (setting.LongValue ());
+			} else if (setting.Is ("StorePrefixList")) {
+				if (setting.IsGet ()) return GetStorePrefixList () ? "True" : "False";
+				this.SetStorePrefixList (setting.BoolValue ());
+			} else if (setting.Is ("DateFormat")) {
+				if (setting.IsGet ()) return dateFormat.GetText ();
+				dateFormat.Set (setting.GetValue ());
 			} else if (oauth != null && oauth.IsUnknownProperty (setting)) {
 				return oauth.ProcessSetting (setting);
-			} else if (setting.l ("LogLevel")) {
-				if (setting.p ()) return base.VX (setting);
+			} else if (setting.Is ("LogLevel")) {
+				if (setting.IsGet ()) return base.VX (setting);
 				oauth.ProcessSetting (setting);
 				return base.VX (setting);
 			} else return base.VX (setting);

@@ -132,33 +132,33 @@ namespace CloudStorage {
 				string line = lines[index];
 				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.jx(line, 0, line.Length - 1);
 				ConfigLine setting = new ConfigLine(line);
-				if (setting.l("PersistPFXKey"))
+				if (setting.Is("PersistPFXKey"))
 				{
-					persistPfxKey = setting.g();
+					persistPfxKey = setting.BoolValue();
 				}
-				else if (setting.l("UseInternalSecurityAPI"))
+				else if (setting.Is("UseInternalSecurityAPI"))
 				{
-					useInternalApi = setting.g();
+					useInternalApi = setting.BoolValue();
 				}
-				else if (setting.l("DNFormat"))
+				else if (setting.Is("DNFormat"))
 				{
-					dnFormat = setting.W();
+					dnFormat = setting.IntValue();
 				}
-				else if (setting.l("InitMyCertStore"))
+				else if (setting.Is("InitMyCertStore"))
 				{
-					initMyCertStore = setting.g();
+					initMyCertStore = setting.BoolValue();
 				}
-				else if (setting.l("Thumbprint"))
+				else if (setting.Is("Thumbprint"))
 				{
-					thumbprint = setting.H();
+					thumbprint = setting.GetValue();
 				}
-				else if (setting.l("LoadAnyPFXKey"))
+				else if (setting.Is("LoadAnyPFXKey"))
 				{
-					loadAnyPfxKey = setting.g();
+					loadAnyPfxKey = setting.BoolValue();
 				}
 				else
 				{
-					throw new ServiceException(202, "Unknown config property name \"" + setting.K() + "\".");
+					throw new ServiceException(202, "Unknown config property name \"" + setting.GetName() + "\".");
 				}
 			}
 			if (reload) Load(this.storeType, storeBytes, storeName, subject, encodedCert);

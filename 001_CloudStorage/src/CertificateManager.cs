@@ -176,61 +176,61 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	protected internal override async Task<string> ProcessCommandAsync(CommandRequest coll)
 	{
-		if (coll.H("CertValidityTime")) {
-			if (coll.a()) return GetValidityTime().ToString();
-			SetValidityTime(coll.J());
-		} else if (coll.H("CertValidityOffset")) {
-			if (coll.a()) return validityOffset.ToString();
-			this.validityOffset = coll.J();
-		} else if (coll.H("CertKeyLength")) {
-			if (coll.a()) return GetKeyLength().ToString();
-			SetKeyLength(coll.J());
-		} else if (coll.H("CSP")) {
-			if (coll.a()) return GetCsp();
-			SetCsp(coll.U());
-		} else if (coll.H("CertKeyType")) {
-			if (coll.a()) return GetKeyType().ToString();
-			SetKeyType(coll.J());
-		} else if (coll.H("CertFriendlyName")) {
-			if (coll.a()) return (certificate != null) ? certificate.pU() : "";
-		} else if (coll.H("CertificateOutputFormat")) {
-			if (coll.a()) return outputFormat;
-			outputFormat = coll.e();
-		} else if (coll.H("ExportFormat")) {
-			if (coll.a()) return exportFormat;
-			SetExportFormat(coll.e());
+		if (coll.Matches("CertValidityTime")) {
+			if (coll.IsQuery()) return GetValidityTime().ToString();
+			SetValidityTime(coll.GetInt());
+		} else if (coll.Matches("CertValidityOffset")) {
+			if (coll.IsQuery()) return validityOffset.ToString();
+			this.validityOffset = coll.GetInt();
+		} else if (coll.Matches("CertKeyLength")) {
+			if (coll.IsQuery()) return GetKeyLength().ToString();
+			SetKeyLength(coll.GetInt());
+		} else if (coll.Matches("CSP")) {
+			if (coll.IsQuery()) return GetCsp();
+			SetCsp(coll.GetValue());
+		} else if (coll.Matches("CertKeyType")) {
+			if (coll.IsQuery()) return GetKeyType().ToString();
+			SetKeyType(coll.GetInt());
+		} else if (coll.Matches("CertFriendlyName")) {
+			if (coll.IsQuery()) return (certificate != null) ? certificate.pU() : "";
+		} else if (coll.Matches("CertificateOutputFormat")) {
+			if (coll.IsQuery()) return outputFormat;
+			outputFormat = coll.GetValue();
+		} else if (coll.Matches("ExportFormat")) {
+			if (coll.IsQuery()) return exportFormat;
+			SetExportFormat(coll.GetValue());
 			// Changing the export format turns private-key export back on.
 			exportPrivateKey = true;
-		} else if (coll.H("CertComment")) {
-			if (coll.a()) return certComment;
-			this.certComment = coll.U();
-		} else if (coll.H("ImportCertAction")) {
-			if (coll.a()) return importCertAction.ToString();
-			importCertAction = coll.J();
-		} else if (coll.H("CertSignatureAlgorithm")) {
-			if (coll.a()) return GetSignatureAlgorithm();
-			SetSignatureAlgorithm(coll.U());
-		} else if (coll.H("CertPublicKeyAlgorithm")) {
-			if (coll.a()) return GetPublicKeyAlgorithm();
-			SetPublicKeyAlgorithm(coll.U());
-		} else if (coll.H("ReplaceKey")) {
-			if (coll.a()) return replaceKey.ToString();
-			replaceKey = coll.T();
-		} else if (coll.H("KeyFormat")) {
-			if (coll.a()) return ChainValidator.fkx.ToString();
+		} else if (coll.Matches("CertComment")) {
+			if (coll.IsQuery()) return certComment;
+			this.certComment = coll.GetValue();
+		} else if (coll.Matches("ImportCertAction")) {
+			if (coll.IsQuery()) return importCertAction.ToString();
+			importCertAction = coll.GetInt();
+		} else if (coll.Matches("CertSignatureAlgorithm")) {
+			if (coll.IsQuery()) return GetSignatureAlgorithm();
+			SetSignatureAlgorithm(coll.GetValue());
+		} else if (coll.Matches("CertPublicKeyAlgorithm")) {
+			if (coll.IsQuery()) return GetPublicKeyAlgorithm();
+			SetPublicKeyAlgorithm(coll.GetValue());
+		} else if (coll.Matches("ReplaceKey")) {
+			if (coll.IsQuery()) return replaceKey.ToString();
+			replaceKey = coll.GetBool();
+		} else if (coll.Matches("KeyFormat")) {
+			if (coll.IsQuery()) return ChainValidator.fkx.ToString();
 			// KeyFormat is stored in a static field, so setting it affects every instance.
-			ChainValidator.fkx = coll.J();
-		} else if (coll.H("RequestSubjectAltNames")) {
-			if (coll.a()) return requestSubjectAltNames;
-			requestSubjectAltNames = coll.e();
-		} else if (coll.H("RequestUsageFlags")) {
-			if (coll.a()) return (requestUsageFlags).ToString();
-			this.requestUsageFlags = coll.J();
-		} else if (coll.H("RequestExtendedKeyUsage")) {
-			if (coll.a()) return this.requestExtendedKeyUsage;
-			this.requestExtendedKeyUsage = coll.e();
-		} else if (coll.H("CertUsageFlags")) {
-			if (coll.a()) {
+			ChainValidator.fkx = coll.GetInt();
+		} else if (coll.Matches("RequestSubjectAltNames")) {
+			if (coll.IsQuery()) return requestSubjectAltNames;
+			requestSubjectAltNames = coll.GetValue();
+		} else if (coll.Matches("RequestUsageFlags")) {
+			if (coll.IsQuery()) return (requestUsageFlags).ToString();
+			this.requestUsageFlags = coll.GetInt();
+		} else if (coll.Matches("RequestExtendedKeyUsage")) {
+			if (coll.IsQuery()) return this.requestExtendedKeyUsage;
+			this.requestExtendedKeyUsage = coll.GetValue();
+		} else if (coll.Matches("CertUsageFlags")) {
+			if (coll.IsQuery()) {
 				// With a certificate loaded, usage is read from and written to it. Without one,
 				// the value lives in the pending custom extension list under the key-usage OID
 				// 2.5.29.15.
@@ -244,7 +244,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					// The certificate's writable state is switched on only for this edit and
 					// restored in finally, so a failed setter does not leave it editable.
 					certificate.C(true);
-					certificate.g(coll.J());
+					certificate.g(coll.GetInt());
 				} finally {
 					certificate.C(state);
 				}
@@ -252,18 +252,18 @@ internal sealed class CertificateManager: CharsetHolder {
 				byte[] smime;
 				// A value of zero removes the pending key-usage extension instead of encoding an
 				// empty bit string.
-				if (coll.J() == 0) {
+				if (coll.GetInt() == 0) {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
 					// The flags are encoded into a DER value two bytes wide.
-					writer.j = StringUtil2.C(coll.J(), 2);
+					writer.j = StringUtil2.C(coll.GetInt(), 2);
 					smime = writer.b();
 				}
 				SetExtension("2.5.29.15", smime);
 			}
-		} else if (coll.H("CertUsage")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CertUsage")) {
+			if (coll.IsQuery()) {
 				var usage_bytes = this.certificate != null ? this.certificate.S("2.5.29.15") : this.GetExtension("2.5.29.15");
 				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
 			}
@@ -272,7 +272,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				var state = this.certificate.o();
 				try {
 					this.certificate.C(true);
-					this.certificate.T(coll.U());
+					this.certificate.T(coll.GetValue());
 				} finally {
 					this.certificate.C(state);
 				}
@@ -281,17 +281,17 @@ internal sealed class CertificateManager: CharsetHolder {
 				// The setter passes a string to the certificate but a number to the pending
 				// extension, so the text value must also parse as an integer when no certificate
 				// is loaded.
-				if (coll.J() == 0) {
+				if (coll.GetInt() == 0) {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
-					writer.j = StringUtil2.C(coll.J(), 2);
+					writer.j = StringUtil2.C(coll.GetInt(), 2);
 					smime = writer.b();
 				}
 				this.SetExtension("2.5.29.15", smime);
 			}
-		} else if (coll.H("SubjectAltNames") || coll.H("CertSubjectAltNames")) {
-			if (coll.a()) {
+		} else if (coll.Matches("SubjectAltNames") || coll.Matches("CertSubjectAltNames")) {
+			if (coll.IsQuery()) {
 				byte[] v = certificate != null ? certificate.S("2.5.29.17") : GetExtension("2.5.29.17");
 				return (v == null) ? "" : ChainValidator.et(v);
 			}
@@ -300,19 +300,19 @@ internal sealed class CertificateManager: CharsetHolder {
 					var state = certificate.o();
 					try {
 						certificate.C(true);
-						certificate.Y(coll.U());
+						certificate.Y(coll.GetValue());
 					} finally {
 						certificate.C(state);
 					}
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.eb(coll.U()).b();
+					byte[] smime = StringUtil2.VH(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
-		} else if (coll.H("CertExtendedKeyUsage")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CertExtendedKeyUsage")) {
+			if (coll.IsQuery()) {
 				byte[] data = certificate != null ? certificate.S("2.5.29.37") : GetExtension("2.5.29.37");
 				return ChainValidator.Qv(data);
 			}
@@ -321,58 +321,58 @@ internal sealed class CertificateManager: CharsetHolder {
 				var state = certificate.o();
 				try {
 					certificate.C(true);
-					certificate.o(coll.U());
+					certificate.o(coll.GetValue());
 				} finally {
 					certificate.C(state);
 				}
 			} else {
-				byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.Qe(coll.U());
+				byte[] smime = StringUtil2.VH(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
-		} else if (coll.H("CertIsGenerated") && coll.a()) {
+		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
 			return ((certificate != null) && (certificate.vh())).ToString();
-		} else if (coll.H("ExportedCert")) {
+		} else if (coll.Matches("ExportedCert")) {
 			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
-		} else if (coll.H("SavedCert") && coll.a()) {
+		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
 			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
-		} else if (coll.H("JWKAlgorithm")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
+		} else if (coll.Matches("JWKAlgorithm")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.e());
-		} else if (coll.H("JWKKeyId")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
+			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.GetValue());
+		} else if (coll.Matches("JWKKeyId")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.e());
-		} else if (coll.H("JWKKeyOps")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
+			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.GetValue());
+		} else if (coll.Matches("JWKKeyOps")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.e());
-		} else if (coll.H("JWKUse")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
+			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.GetValue());
+		} else if (coll.Matches("JWKUse")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.e());
-		} else if (coll.H("JWKExportX5C")) {
-			if (coll.a()) return Convert.ToString(jwkExportX5c);
-			this.jwkExportX5c = coll.T();
-		} else if (coll.H("CACertFilePaths")) {
-			if (coll.a()) return caCertFilePaths;
-			caCertFilePaths = coll.e();
-		} else if (coll.H("ImportCertFormat") && coll.a()) {
+			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.GetValue());
+		} else if (coll.Matches("JWKExportX5C")) {
+			if (coll.IsQuery()) return Convert.ToString(jwkExportX5c);
+			this.jwkExportX5c = coll.GetBool();
+		} else if (coll.Matches("CACertFilePaths")) {
+			if (coll.IsQuery()) return caCertFilePaths;
+			caCertFilePaths = coll.GetValue();
+		} else if (coll.Matches("ImportCertFormat") && coll.IsQuery()) {
 			return "";
-		} else if (coll.H("CSRKey")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CSRKey")) {
+			if (coll.IsQuery()) {
 				var key = keys.S("CSRKey");
 				return (key == null) ? "" : ChainValidator.Qh(key);
 			}
@@ -381,7 +381,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			try {
 				// Parse errors are rethrown as code 202 with the reason attached. A key that
 				// parses but holds only the public part is rejected afterward.
-				ChainValidator.et(pk, coll.e());
+				ChainValidator.et(pk, coll.GetValue());
 			} catch (Exception ex) {
 				throw new ApiException(202, "Invalid key: " + ApiException.b(ex));
 			}
@@ -394,67 +394,67 @@ internal sealed class CertificateManager: CharsetHolder {
 			keys.I("CSRKey");
 			pk.D("CSRKey");
 			keys.b(pk);
-		} else if (coll.H("CreatedKey") && coll.a()) {
+		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
 			if (!keys.fE()) return "";
 			return ChainValidator.eS(keys.fI(), "") + "\r\n" + ChainValidator.Qy(keys.fI());
-		} else if (coll.H("LogLevel")) {
-			if (coll.a()) return logLevel.ToString();
-			this.logLevel = coll.J();
-		} else if (coll.H("EncodeExportedCert")) {
-			if (coll.a()) return encodeExportedCert.ToString();
-			this.encodeExportedCert = coll.T();
-		} else if (coll.H("ImportCertStoreType")) {
-			if (coll.a()) return importCertStoreType.ToString();
-			importCertStoreType = coll.J();
-		} else if (coll.H("CertCustomExtensionCount")) {
-			if (coll.a()) return customExtensions.C().ToString();
+		} else if (coll.Matches("LogLevel")) {
+			if (coll.IsQuery()) return logLevel.ToString();
+			this.logLevel = coll.GetInt();
+		} else if (coll.Matches("EncodeExportedCert")) {
+			if (coll.IsQuery()) return encodeExportedCert.ToString();
+			this.encodeExportedCert = coll.GetBool();
+		} else if (coll.Matches("ImportCertStoreType")) {
+			if (coll.IsQuery()) return importCertStoreType.ToString();
+			importCertStoreType = coll.GetInt();
+		} else if (coll.Matches("CertCustomExtensionCount")) {
+			if (coll.IsQuery()) return customExtensions.C().ToString();
 			int count;
 			customExtensions.Clear();
 			// Setting the count throws away every existing custom extension and replaces them with
 			// that many empty ones; it does not resize the list.
-			for (count = 0; count < coll.J(); count++)
+			for (count = 0; count < coll.GetInt(); count++)
 				customExtensions.Add(new CustomExtension());
-		} else if (coll.H("CertCustomExtensionCritical")) {
+		} else if (coll.Matches("CertCustomExtensionCritical")) {
 			// Only the upper bound is checked here; a negative index is left to the list itself.
-			if (coll.H() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return wE.p().ToString();
-			wE.D(coll.T());
-		} else if (coll.H("CertCustomExtensionOID")) {
-			if (coll.H() >= customExtensions.C())
+			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return wE.p().ToString();
+			wE.D(coll.GetBool());
+		} else if (coll.Matches("CertCustomExtensionOID")) {
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return wE.W();
-			wE.M(coll.e());
-		} else if (coll.H("CertCustomExtensionValue")) {
-			if (coll.H() >= customExtensions.C())
+			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return wE.W();
+			wE.M(coll.GetValue());
+		} else if (coll.Matches("CertCustomExtensionValue")) {
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			CustomExtension wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return StringUtil2.VW(wE.l());
-			wE.v(StringUtil2.Vx(coll.e()));
-		} else if (coll.H("X509Algorithm") && coll.a()) {
+			CustomExtension wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return StringUtil2.VW(wE.l());
+			wE.v(StringUtil2.Vx(coll.GetValue()));
+		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.vB();
-		} else if (coll.H("X509SignatureAlgorithm") && coll.a()) {
+		} else if (coll.Matches("X509SignatureAlgorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.vG();
-		} else if (coll.H("SearchMachineStore")) {
-			if (coll.a()) return Convert.ToString(searchMachineStore);
-			searchMachineStore = coll.T();
-		} else if (coll.H("PKCS11DllPath")) {
+		} else if (coll.Matches("SearchMachineStore")) {
+			if (coll.IsQuery()) return Convert.ToString(searchMachineStore);
+			searchMachineStore = coll.GetBool();
+		} else if (coll.Matches("PKCS11DllPath")) {
 			if (pkcs11 == null)
 				pkcs11 = new Pkcs11Provider(null, this.awr);
 
-			if (coll.a()) return pkcs11.J();
-			pkcs11.E(coll.e());
-		} else if (coll.H("PKCS11CheckSlotEvent")) {
+			if (coll.IsQuery()) return pkcs11.J();
+			pkcs11.E(coll.GetValue());
+		} else if (coll.Matches("PKCS11CheckSlotEvent")) {
 			if (pkcs11 == null) return "";
 			return pkcs11.K().ToString();
-		} else if (coll.H("PKCS11ListSlots")) {
+		} else if (coll.Matches("PKCS11ListSlots")) {
 			if (pkcs11 == null) return "";
 			pkcs11.I();
 			string result = "";
@@ -467,8 +467,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				}
 			}
 			return result;
-		} else if (coll.H("PKCS11ParseStore")) {
-			string input = coll.e();
+		} else if (coll.Matches("PKCS11ParseStore")) {
+			string input = coll.GetValue();
 			var parts = StringUtil2.mf(input, ";");
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.

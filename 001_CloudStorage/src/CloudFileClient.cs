@@ -341,109 +341,109 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 //Get/Set Property Logic...
   protected internal override string GetOrSetProperty(ConfigLine property) 
   {
-    if (property.l("APIURL") && property.p())
+    if (property.Is("APIURL") && property.IsGet())
     {
       return apiUrl.GetText();
     }
-    else if (property.l("APIVersion") && property.p())
+    else if (property.Is("APIVersion") && property.IsGet())
     {
       return "v2";
     }
-    else if (property.l("ClientModifiedTime") && property.p())
+    else if (property.Is("ClientModifiedTime") && property.IsGet())
     {
       return clientModifiedTime.GetText();
     }
-    else if (property.l("ClientModifiedTime") && !property.p())
+    else if (property.Is("ClientModifiedTime") && !property.IsGet())
     {
-      clientModifiedTime.Set(property.e());
+      clientModifiedTime.Set(property.GetValue());
     }
-    else if (property.l("DownloadAuthToken") && property.p())
+    else if (property.Is("DownloadAuthToken") && property.IsGet())
     {
       return downloadAuthToken.GetText();
     }
-    else if (property.l("DownloadAuthToken") && !property.p())
+    else if (property.Is("DownloadAuthToken") && !property.IsGet())
     {
-      downloadAuthToken.Set(property.e());
+      downloadAuthToken.Set(property.GetValue());
     }
-    else if (property.l("DownloadURL") && property.p())
+    else if (property.Is("DownloadURL") && property.IsGet())
     {
       return downloadUrl.GetText();
     }
-    else if (property.l("DownloadURL") && !property.p())
+    else if (property.Is("DownloadURL") && !property.IsGet())
     {
-      downloadUrl.Set(property.e());
+      downloadUrl.Set(property.GetValue());
     }
-    else if (property.l("FragmentSize") && property.p())
+    else if (property.Is("FragmentSize") && property.IsGet())
     {
       return GetFragmentSize().ToString() ?? "";
     }
-    else if (property.l("FragmentSize") && !property.p())
+    else if (property.Is("FragmentSize") && !property.IsGet())
     {
-      SetFragmentSize(property.W());
+      SetFragmentSize(property.IntValue());
     }
-    else if (property.l("IfRevision") && property.p())
+    else if (property.Is("IfRevision") && property.IsGet())
     {
       return this.ifRevision.GetText();
     }
-    else if (property.l("IfRevision") && !property.p())
+    else if (property.Is("IfRevision") && !property.IsGet())
     {
-      this.ifRevision.Set(property.e());
+      this.ifRevision.Set(property.GetValue());
     }
-    else if (property.l("ListWithMetadata") && property.p())
+    else if (property.Is("ListWithMetadata") && property.IsGet())
     {
       return listWithMetadata ? "True" : "False";
     }
-    else if (property.l("ListWithMetadata") && !property.p())
+    else if (property.Is("ListWithMetadata") && !property.IsGet())
     {
-      listWithMetadata = property.g();
+      listWithMetadata = property.BoolValue();
     }
-    else if (property.l("MaxAppKeyResults") && property.p())
+    else if (property.Is("MaxAppKeyResults") && property.IsGet())
     {
       return this.GetMaxAppKeyResults().ToString() ?? "";
     }
-    else if (property.l("MaxAppKeyResults") && !property.p())
+    else if (property.Is("MaxAppKeyResults") && !property.IsGet())
     {
-      SetMaxAppKeyResults(property.W());
+      SetMaxAppKeyResults(property.IntValue());
     }
-    else if (property.l("MaxPartResults") && property.p())
+    else if (property.Is("MaxPartResults") && property.IsGet())
     {
       return GetMaxPartResults().ToString() ?? "";
     }
-    else if (property.l("MaxPartResults") && !property.p())
+    else if (property.Is("MaxPartResults") && !property.IsGet())
     {
-      this.SetMaxPartResults(property.W());
+      this.SetMaxPartResults(property.IntValue());
     }
-    else if (property.l("MaxResults") && property.p())
+    else if (property.Is("MaxResults") && property.IsGet())
     {
       return GetMaxResults().ToString() ?? "";
     }
-    else if (property.l("MaxResults") && !property.p())
+    else if (property.Is("MaxResults") && !property.IsGet())
     {
-      this.SetMaxResults(property.W());
+      this.SetMaxResults(property.IntValue());
     }
-    else if (property.l("ResumableUploadState") && property.p())
+    else if (property.Is("ResumableUploadState") && property.IsGet())
     {
       return this.GetResumableUploadState();
     }
-    else if (property.l("ResumableUploadState") && !property.p())
+    else if (property.Is("ResumableUploadState") && !property.IsGet())
     {
-      SetResumableUploadState(property.e());
+      SetResumableUploadState(property.GetValue());
     }
-    else if (property.l("SendMetadataOnCopy") && property.p())
+    else if (property.Is("SendMetadataOnCopy") && property.IsGet())
     {
       return sendMetadataOnCopy ? "True" : "False";
     }
-    else if (property.l("SendMetadataOnCopy") && !property.p())
+    else if (property.Is("SendMetadataOnCopy") && !property.IsGet())
     {
-      sendMetadataOnCopy = property.g();
+      sendMetadataOnCopy = property.BoolValue();
     }
-    else if (property.l("SimpleUploadLimit") && property.p())
+    else if (property.Is("SimpleUploadLimit") && property.IsGet())
     {
       return GetSimpleUploadLimit().ToString() ?? "";
     }
-    else if (property.l("SimpleUploadLimit") && !property.p())
+    else if (property.Is("SimpleUploadLimit") && !property.IsGet())
     {
-      this.SetSimpleUploadLimit(property.a());
+      this.SetSimpleUploadLimit(property.LongValue());
     }
     else
     {

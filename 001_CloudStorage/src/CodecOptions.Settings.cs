@@ -12,61 +12,61 @@ namespace CloudStorage {
 		public override async Task<string> ff(CommandRequest arg) {
 			string result;
 
-			if (arg.H("MaxFileSize")) {
-				if (arg.a()) {
+			if (arg.Matches("MaxFileSize")) {
+				if (arg.IsQuery()) {
 					return this.b().ToString() ?? "";
 				}
-				this.M(arg.K());
-			} else if (arg.H("HMACKey")) {
-				if (arg.a()) {
+				this.M(arg.GetLong());
+			} else if (arg.Matches("HMACKey")) {
+				if (arg.IsQuery()) {
 					return this.o();
 				}
-				this.Y(arg.U());
-			} else if (arg.H("HMACAlgorithm")) {
-				if (arg.a()) {
+				this.Y(arg.GetValue());
+			} else if (arg.Matches("HMACAlgorithm")) {
+				if (arg.IsQuery()) {
 					return this.Z();
 				}
-				this.S(arg.U());
-			} else if (arg.H("Base64LineLength")) {
-				if (arg.a()) {
+				this.S(arg.GetValue());
+			} else if (arg.Matches("Base64LineLength")) {
+				if (arg.IsQuery()) {
 					return this.I().ToString() ?? "";
 				}
-				this.l(arg.J());
-			} else if (arg.H("Base64LineBreak")) {
-				if (arg.a()) {
+				this.l(arg.GetInt());
+			} else if (arg.Matches("Base64LineBreak")) {
+				if (arg.IsQuery()) {
 					return this.LA().ToString() ?? "";
 				}
-				this.pb(arg.T());
-			} else if (arg.H("UseModifiedUTF7")) {
-				if (arg.a()) {
+				this.pb(arg.GetBool());
+			} else if (arg.Matches("UseModifiedUTF7")) {
+				if (arg.IsQuery()) {
 					return this.Ln().ToString() ?? "";
 				}
-				this.o(arg.T());
-			} else if (arg.H("UseExtendedHexBase32")) {
-				if (arg.a()) {
+				this.o(arg.GetBool());
+			} else if (arg.Matches("UseExtendedHexBase32")) {
+				if (arg.IsQuery()) {
 					return this.LL().ToString() ?? "";
 				}
-				this.K(arg.T());
-			} else if (arg.H("RequireBase64Chars")) {
-				if (arg.a()) {
+				this.K(arg.GetBool());
+			} else if (arg.Matches("RequireBase64Chars")) {
+				if (arg.IsQuery()) {
 					return this.Ly().ToString() ?? "";
 				}
-				this.T(arg.T());
-			} else if (arg.H("HandleProgress")) {
-				if (arg.a()) {
+				this.T(arg.GetBool());
+			} else if (arg.Matches("HandleProgress")) {
+				if (arg.IsQuery()) {
 					return this.gwl.ToString() ?? "";
 				}
-				this.gwl = arg.T();
-			} else if (arg.H("URLUnreservedChars")) {
-				if (arg.a()) {
+				this.gwl = arg.GetBool();
+			} else if (arg.Matches("URLUnreservedChars")) {
+				if (arg.IsQuery()) {
 					return this.LX();
 				}
-				this.pj(arg.U());
-			} else if (arg.H("EncodeHash")) {
-				if (arg.a()) {
+				this.pj(arg.GetValue());
+			} else if (arg.Matches("EncodeHash")) {
+				if (arg.IsQuery()) {
 					return this.gxi.ToString() ?? "";
 				}
-				this.gxi = arg.T();
+				this.gxi = arg.GetBool();
 			} else {
 
 				result = await base.ff(arg);

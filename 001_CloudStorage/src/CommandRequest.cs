@@ -24,25 +24,18 @@ namespace CloudStorage {
 			}
 		}
 
-		public string n() { return name; }
-		public bool H(string other) { return string.Equals(name, other, StringComparison.OrdinalIgnoreCase); }
-		public bool Matches(string other) { return H(other); }
-		public bool IsOption(string other) { return H(other); }
+		public string GetName() { return name; }
+		public bool Matches(string other) { return string.Equals(name, other, StringComparison.OrdinalIgnoreCase); }
+		public bool IsOption(string other) { return Matches(other); }
 		/// <summary>True when the request asks for the value instead of setting it.</summary>
-		public bool a() { return isQuery; }
 		public bool IsQuery() { return isQuery; }
-		public string U() { return value; }
-		public string e() { return value; }
 		public string GetString() { return value; }
 		public string GetText() { return value; }
 		public string GetValue() { return value; }
 		public int GetIndex() { return index; }
-		public int H() { return index; }
-		public bool T() { return ToBool(value); }
 		public bool GetBool() { return ToBool(value); }
-		public int J() { return (int)TextFormat.ParseLong(value); }
-		public int GetInt() { return J(); }
-		public long K() { return TextFormat.ParseLong(value); }
+		public int GetInt() { return (int)TextFormat.ParseLong(value); }
+		public long GetLong() { return TextFormat.ParseLong(value); }
 
 		internal static bool ToBool(string text) {
 			text = (text ?? "").Trim();
@@ -56,27 +49,20 @@ namespace CloudStorage {
 
 		public ConfigLine(string line) { request = new CommandRequest(line); }
 
-		public string K() { return request.n(); }
-		public bool Is(string name) { return request.H(name); }
-		public bool IsName(string name) { return request.H(name); }
-		public bool l(string name) { return request.H(name); }
-		public bool matches(string name) { return request.H(name); }
-		public bool IsGet() { return request.a(); }
-		public bool isQuery() { return request.a(); }
-		public bool p() { return request.a(); }
-		public string GetValue() { return request.U(); }
-		public string Value() { return request.U(); }
-		public string stringValue() { return request.U(); }
-		public string e() { return request.U(); }
-		public string H() { return request.U(); }
-		public bool g() { return request.T(); }
-		public bool boolValue() { return request.T(); }
-		public bool BoolValue() { return request.T(); }
-		public int GetIntValue() { return request.J(); }
-		public int IntValue() { return request.J(); }
-		public int W() { return request.J(); }
-		public long a() { return request.K(); }
+		public string GetName() { return request.GetName(); }
+		public bool Is(string name) { return request.Matches(name); }
+		public bool IsName(string name) { return request.Matches(name); }
+		public bool matches(string name) { return request.Matches(name); }
+		public bool IsGet() { return request.IsQuery(); }
+		public bool isQuery() { return request.IsQuery(); }
+		public string GetValue() { return request.GetValue(); }
+		public string Value() { return request.GetValue(); }
+		public string stringValue() { return request.GetValue(); }
+		public bool boolValue() { return request.GetBool(); }
+		public bool BoolValue() { return request.GetBool(); }
+		public int GetIntValue() { return request.GetInt(); }
+		public int IntValue() { return request.GetInt(); }
+		public long LongValue() { return request.GetLong(); }
 		public int getIndex() { return request.GetIndex(); }
-		public int v() { return request.GetIndex(); }
 	}
 }

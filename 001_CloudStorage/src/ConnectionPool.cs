@@ -67,13 +67,13 @@ namespace CloudStorage {
 
 		/// <summary>The Kerberos config names the HTTP component hands on: stored, and read back.</summary>
 		protected internal override Task<string> G(CommandRequest request) {
-			string name = request.n();
+			string name = request.GetName();
 			if (name.StartsWith("Kerberos", StringComparison.OrdinalIgnoreCase)) name = name.Substring(8);
-			if (request.a()) {
+			if (request.IsQuery()) {
 				string value;
 				return Task.FromResult(settings.TryGetValue(name, out value) ? value : "");
 			}
-			settings[name] = request.U();
+			settings[name] = request.GetValue();
 			return Task.FromResult("");
 		}
 	}

@@ -368,12 +368,12 @@ namespace CloudStorage {
 		/// <summary>The authorization value (the callers use it where the others call GetAuthorizationValue).</summary>
 		public string M() { return GetAuthorizationValue(); }
 		/// <summary>True when the config request is one of the OAuth settings.</summary>
-		public bool r(CommandRequest request) { return request.n().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
+		public bool r(CommandRequest request) { return request.GetName().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
 		/// <summary>An OAuth setting: the client's own names, the rest handed to the OAuth client without the prefix.</summary>
 		public async Task<string> p(CommandRequest request) {
-			string name = request.n();
-			bool query = request.a();
-			string value = request.U();
+			string name = request.GetName();
+			bool query = request.IsQuery();
+			string value = request.GetValue();
 			switch (name.ToLowerInvariant()) {
 				case "oauthclientid": if (query) return client.GetClientId(); client.SetClientId(value); return "";
 				case "oauthclientsecret": if (query) return client.GetClientSecret(); client.SetClientSecret(value); return "";
@@ -384,9 +384,9 @@ namespace CloudStorage {
 				case "oauthauthorizationcode": if (query) return client.GetAuthorizationCode(); client.SetAuthorizationCode(value); return "";
 				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.v(); return "";
 				case "oauthrefreshtoken": if (query) return client.GetRefreshToken(); client.SetRefreshToken(value); return "";
-				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.J()); return "";
-				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.J()); return "";
-				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.T(); return "";
+				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.GetInt()); return "";
+				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.GetInt()); return "";
+				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.GetBool(); return "";
 				case "loglevel": return await client.J(name + (query ? "" : "=" + value));
 			}
 			string inner = name.Substring(5);

@@ -84,7 +84,7 @@ namespace CloudStorage {
 				W(setting.GetValue());
 				return "";
 			}
-			throw new ServiceException(202, "Unknown config property name \"" + setting.K() + "\".");
+			throw new ServiceException(202, "Unknown config property name \"" + setting.GetName() + "\".");
 		}
 	}
 

@@ -432,7 +432,7 @@ namespace CloudStorage {
                     } else if (Client.credentials == null ? false : Client.credentials.r(Request)) {
                         state = 0;
                         awaiter = Client.credentials.p(Request).GetAwaiter();
-                    } else if (Request.H("LogLevel") && !Request.a()) {
+                    } else if (Request.Matches("LogLevel") && !Request.IsQuery()) {
                         state = 2;
                         awaiter = Client.credentials.p(Request).GetAwaiter();
                     } else {
@@ -467,114 +467,114 @@ namespace CloudStorage {
                 DriveClient client = Client;
                 CommandRequest request = Request;
                 result = "";
-                if (request.H("ClientCreatedTime")) {
-                    if (request.a()) result = client.createdTimeFormat.GetText(); else client.createdTimeFormat.Set(request.U());
+                if (request.Matches("ClientCreatedTime")) {
+                    if (request.IsQuery()) result = client.createdTimeFormat.GetText(); else client.createdTimeFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("ClientModifiedTime")) {
-                    if (request.a()) result = client.modifiedTimeFormat.GetText(); else client.modifiedTimeFormat.Set(request.U());
+                if (request.Matches("ClientModifiedTime")) {
+                    if (request.IsQuery()) result = client.modifiedTimeFormat.GetText(); else client.modifiedTimeFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("DocsExportFormat")) {
-                    if (request.a()) result = client.docsExportFormat.GetText(); else client.docsExportFormat.Set(request.U());
+                if (request.Matches("DocsExportFormat")) {
+                    if (request.IsQuery()) result = client.docsExportFormat.GetText(); else client.docsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("DrawingsExportFormat")) {
-                    if (request.a()) result = client.drawingsExportFormat.GetText(); else client.drawingsExportFormat.Set(request.U());
+                if (request.Matches("DrawingsExportFormat")) {
+                    if (request.IsQuery()) result = client.drawingsExportFormat.GetText(); else client.drawingsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("HostName")) {
-                    if (request.a()) result = client.baseUrl.GetText(); else client.baseUrl.Set(request.U());
+                if (request.Matches("HostName")) {
+                    if (request.IsQuery()) result = client.baseUrl.GetText(); else client.baseUrl.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("IconLink") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("IconLink") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     result = ((UploadRequest)client.ecu[index]).GetBody();
                     return true;
                 }
-                if (request.H("IncludeFolderProperties")) {
-                    if (request.a()) result = client.includeFolderProperties ? "True" : "False"; else client.includeFolderProperties = request.T();
+                if (request.Matches("IncludeFolderProperties")) {
+                    if (request.IsQuery()) result = client.includeFolderProperties ? "True" : "False"; else client.includeFolderProperties = request.GetBool();
                     return true;
                 }
-                if (request.H("IncludeItemsFromAllDrives")) {
-                    if (request.a()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.T();
+                if (request.Matches("IncludeItemsFromAllDrives")) {
+                    if (request.IsQuery()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.GetBool();
                     return true;
                 }
-                if (request.H("ListResourcesMode")) {
-                    if (request.a()) result = client.GetListResourcesMode().ToString(); else client.SetListResourcesMode(request.J());
+                if (request.Matches("ListResourcesMode")) {
+                    if (request.IsQuery()) result = client.GetListResourcesMode().ToString(); else client.SetListResourcesMode(request.GetInt());
                     return true;
                 }
-                if (request.H("ListResourcesScope")) {
-                    if (request.a()) result = client.GetListResourcesScope().ToString(); else client.SetListResourcesScope(request.J());
+                if (request.Matches("ListResourcesScope")) {
+                    if (request.IsQuery()) result = client.GetListResourcesScope().ToString(); else client.SetListResourcesScope(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxPermissionResults")) {
-                    if (request.a()) result = client.GetMaxPermissionResults().ToString(); else client.SetMaxPermissionResults(request.J());
+                if (request.Matches("MaxPermissionResults")) {
+                    if (request.IsQuery()) result = client.GetMaxPermissionResults().ToString(); else client.SetMaxPermissionResults(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxResults")) {
-                    if (request.a()) result = client.GetMaxResults().ToString(); else client.SetMaxResults(request.J());
+                if (request.Matches("MaxResults")) {
+                    if (request.IsQuery()) result = client.GetMaxResults().ToString(); else client.SetMaxResults(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxSharedDriveResults")) {
-                    if (request.a()) result = client.GetMaxSharedDriveResults().ToString(); else client.SetMaxSharedDriveResults(request.J());
+                if (request.Matches("MaxSharedDriveResults")) {
+                    if (request.IsQuery()) result = client.GetMaxSharedDriveResults().ToString(); else client.SetMaxSharedDriveResults(request.GetInt());
                     return true;
                 }
-                if (request.H("NormalizedFileName") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("NormalizedFileName") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     TextBuffer2 name = new TextBuffer2();
                     client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
                     result = name.GetText();
                     return true;
                 }
-                if (request.H("ResourceKey") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("ResourceKey") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     result = ((UploadRequest)client.ecu[index]).GetTag();
                     return true;
                 }
-                if (request.H("SearchIncomplete") && request.a()) {
+                if (request.Matches("SearchIncomplete") && request.IsQuery()) {
                     result = client.isFolderOnly.ToString();
                     return true;
                 }
-                if (request.H("SharedDriveId")) {
-                    if (request.a()) result = client.GetMimeType(); else client.SetMimeType(request.U());
+                if (request.Matches("SharedDriveId")) {
+                    if (request.IsQuery()) result = client.GetMimeType(); else client.SetMimeType(request.GetValue());
                     return true;
                 }
-                if (request.H("SheetsExportFormat")) {
-                    if (request.a()) result = client.sheetsExportFormat.GetText(); else client.sheetsExportFormat.Set(request.U());
+                if (request.Matches("SheetsExportFormat")) {
+                    if (request.IsQuery()) result = client.sheetsExportFormat.GetText(); else client.sheetsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("SlidesExportFormat")) {
-                    if (request.a()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.U());
+                if (request.Matches("SlidesExportFormat")) {
+                    if (request.IsQuery()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("TransferOwnership")) {
-                    if (request.a()) result = client.includeTrashed ? "True" : "False"; else client.includeTrashed = request.T();
+                if (request.Matches("TransferOwnership")) {
+                    if (request.IsQuery()) result = client.includeTrashed ? "True" : "False"; else client.includeTrashed = request.GetBool();
                     return true;
                 }
-                if (request.H("UseDomainAdminAccess")) {
-                    if (request.a()) result = client.isDownloadEnabled ? "True" : "False"; else client.isDownloadEnabled = request.T();
+                if (request.Matches("UseDomainAdminAccess")) {
+                    if (request.IsQuery()) result = client.isDownloadEnabled ? "True" : "False"; else client.isDownloadEnabled = request.GetBool();
                     return true;
                 }
-                if (request.H("IncludeAllFields")) {
-                    if (request.a()) {
+                if (request.Matches("IncludeAllFields")) {
+                    if (request.IsQuery()) {
                         result = client.defaultFieldsMode.EqualsIgnoreCase("*") ? "True" : "False";
-                    } else if (request.T()) {
+                    } else if (request.GetBool()) {
                         client.defaultFieldsMode.Set("*");
                     } else {
                         client.defaultFieldsMode.Set("default");
                     }
                     return true;
                 }
-                if (request.H("RequestedFields")) {
-                    if (request.a()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.U());
+                if (request.Matches("RequestedFields")) {
+                    if (request.IsQuery()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("RevisionId")) {
-                    if (request.a()) result = client.revisionFilter.GetText(); else client.revisionFilter.Set(request.U());
+                if (request.Matches("RevisionId")) {
+                    if (request.IsQuery()) result = client.revisionFilter.GetText(); else client.revisionFilter.Set(request.GetValue());
                     return true;
                 }
                 return false;

@@ -297,85 +297,85 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   protected internal override string GetOrSetProperty(ConfigLine setting) {
 
-    if (setting.l("ClientCreatedTime")) {
-      if (setting.p()) return this.clientCreatedTime.GetText();
-      this.clientCreatedTime.Set(setting.e());
-    } else if (setting.l("ClientModifiedTime")) {
-      if (setting.p()) return this.clientModifiedTime.GetText();
-      this.clientModifiedTime.Set(setting.e());
-    } else if (setting.l("CopyStatusUrl")) {
-      if (setting.p()) return this.copyStatusUrl.GetText();
-      this.copyStatusUrl.Set(setting.e());
-    } else if (setting.l("CopyToDrive")) {
-      if (setting.p()) return this.copyToDrive.GetText();
-      this.copyToDrive.Set(setting.e());
-    } else if (setting.l("CreateLinkScope")) {
-      if (setting.p()) return GetCreateLinkScope();
-      SetCreateLinkScope(setting.e());
-    } else if (setting.l("Endpoint")) {
-      if (setting.p()) return ResetHeaderWriter();
-      SetEndpoint(setting.e());
-    } else if (setting.l("GroupId")) {
-      if (setting.p()) return this.groupId.GetText();
-      this.groupId.Set(setting.e());
-    } else if (setting.l("ListDrivesScope")) {
-      if (setting.p()) return GetListDrivesScope().ToString() ?? "";
-      SetListDrivesScope(setting.W());
-    } else if (setting.l("ListSharedResources")) {
-      if (setting.p()) return this.listSharedResources ? "True" : "False";
-      this.listSharedResources = setting.g();
-    } else if (setting.l("MaxResults")) {
-      if (setting.p()) return GetMaxResults().ToString() ?? "";
-      SetMaxResults(setting.W());
-    } else if (setting.l("RelativePath")) {
-      if (setting.p()) return this.relativePath.GetText();
-      this.relativePath.Set(setting.e());
-    } else if (setting.l("RenameIfExists")) {
-      if (setting.p()) return IsRenameIfExists() ? "True" : "False";
-      SetRenameIfExists(setting.g());
-    } else if (setting.l("ResourceClientCreatedTime") && setting.p()) {
+    if (setting.Is("ClientCreatedTime")) {
+      if (setting.IsGet()) return this.clientCreatedTime.GetText();
+      this.clientCreatedTime.Set(setting.GetValue());
+    } else if (setting.Is("ClientModifiedTime")) {
+      if (setting.IsGet()) return this.clientModifiedTime.GetText();
+      this.clientModifiedTime.Set(setting.GetValue());
+    } else if (setting.Is("CopyStatusUrl")) {
+      if (setting.IsGet()) return this.copyStatusUrl.GetText();
+      this.copyStatusUrl.Set(setting.GetValue());
+    } else if (setting.Is("CopyToDrive")) {
+      if (setting.IsGet()) return this.copyToDrive.GetText();
+      this.copyToDrive.Set(setting.GetValue());
+    } else if (setting.Is("CreateLinkScope")) {
+      if (setting.IsGet()) return GetCreateLinkScope();
+      SetCreateLinkScope(setting.GetValue());
+    } else if (setting.Is("Endpoint")) {
+      if (setting.IsGet()) return ResetHeaderWriter();
+      SetEndpoint(setting.GetValue());
+    } else if (setting.Is("GroupId")) {
+      if (setting.IsGet()) return this.groupId.GetText();
+      this.groupId.Set(setting.GetValue());
+    } else if (setting.Is("ListDrivesScope")) {
+      if (setting.IsGet()) return GetListDrivesScope().ToString() ?? "";
+      SetListDrivesScope(setting.IntValue());
+    } else if (setting.Is("ListSharedResources")) {
+      if (setting.IsGet()) return this.listSharedResources ? "True" : "False";
+      this.listSharedResources = setting.BoolValue();
+    } else if (setting.Is("MaxResults")) {
+      if (setting.IsGet()) return GetMaxResults().ToString() ?? "";
+      SetMaxResults(setting.IntValue());
+    } else if (setting.Is("RelativePath")) {
+      if (setting.IsGet()) return this.relativePath.GetText();
+      this.relativePath.Set(setting.GetValue());
+    } else if (setting.Is("RenameIfExists")) {
+      if (setting.IsGet()) return IsRenameIfExists() ? "True" : "False";
+      SetRenameIfExists(setting.BoolValue());
+    } else if (setting.Is("ResourceClientCreatedTime") && setting.IsGet()) {
       {
-        int index = setting.v();
+        int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
         return GetResourceAt(index).a();
       }
-    } else if (setting.l("ResourceClientModifiedTime") && setting.p()) {
+    } else if (setting.Is("ResourceClientModifiedTime") && setting.IsGet()) {
       {
-        int index = setting.v();
+        int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
         return GetResourceAt(index).q();
       }
-    } else if (setting.l("SiteId")) {
-      if (setting.p()) return this.siteId.GetText();
-      this.siteId.Set(setting.e());
-    } else if (setting.l("SubSites") && setting.p()) {
+    } else if (setting.Is("SiteId")) {
+      if (setting.IsGet()) return this.siteId.GetText();
+      this.siteId.Set(setting.GetValue());
+    } else if (setting.Is("SubSites") && setting.IsGet()) {
       {
         TextBuffer subSites = new TextBuffer();
         ListSubSites(subSites);
         return subSites.GetText();
       }
-    } else if (setting.l("UploadExpDate")) {
-      if (setting.p()) return this.uploadExpDate.GetText();
-      this.uploadExpDate.Set(setting.e());
-    } else if (setting.l("UsersGroups") && setting.p()) {
+    } else if (setting.Is("UploadExpDate")) {
+      if (setting.IsGet()) return this.uploadExpDate.GetText();
+      this.uploadExpDate.Set(setting.GetValue());
+    } else if (setting.Is("UsersGroups") && setting.IsGet()) {
       {
         TextBuffer groups = new TextBuffer();
         ListUserGroups(groups);
         return groups.GetText();
       }
-    } else if (setting.l("Range")) {
-      if (setting.p()) return base.R.GetText();
-      base.R.Set(setting.H());
-    } else if (setting.l("UserId")) {
-      if (setting.p()) return this.userId.GetText();
-      this.userId.Set(setting.H());
-    } else if (setting.l("SpecialFolders")) {
-      if (setting.p()) return this.specialFolder.GetText();
-      this.specialFolder.Set(setting.H());
+    } else if (setting.Is("Range")) {
+      if (setting.IsGet()) return base.R.GetText();
+      base.R.Set(setting.GetValue());
+    } else if (setting.Is("UserId")) {
+      if (setting.IsGet()) return this.userId.GetText();
+      this.userId.Set(setting.GetValue());
+    } else if (setting.Is("SpecialFolders")) {
+      if (setting.IsGet()) return this.specialFolder.GetText();
+      this.specialFolder.Set(setting.GetValue());
     } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
       return oauth.ProcessSetting(setting);
-    } else if (setting.l("LogLevel")) {
-      if (setting.p()) return base.GetOrSetProperty(setting);
+    } else if (setting.Is("LogLevel")) {
+      if (setting.IsGet()) return base.GetOrSetProperty(setting);
       oauth.ProcessSetting(setting);
       return base.GetOrSetProperty(setting);
     } else return base.GetOrSetProperty(setting);

@@ -341,82 +341,82 @@ namespace CloudStorage {
     }
 
     protected internal override string GetOrSetProperty(ConfigLine setting) {
-      if (setting.l("AccountHomeNamespace") && setting.p()) {
+      if (setting.Is("AccountHomeNamespace") && setting.IsGet()) {
         return account.K();
-      } else if (setting.l("AccountHomePath") && setting.p()) {
+      } else if (setting.Is("AccountHomePath") && setting.IsGet()) {
         return account.a();
-      } else if (setting.l("AccountRootNamespace") && setting.p()) {
+      } else if (setting.Is("AccountRootNamespace") && setting.IsGet()) {
         return account.n();
-      } else if (setting.l("AllowCopySharedFolders")) {
-        if (setting.p()) return allowCopySharedFolders ? "True" : "False";
-        allowCopySharedFolders = setting.g();
-      } else if (setting.l("AllowFolderDownloads")) {
-        if (setting.p()) return allowFolderDownloads ? "True" : "False";
-        allowFolderDownloads = setting.g();
-      } else if (setting.l("AllowOwnershipTransfers")) {
-        if (setting.p()) return allowOwnershipTransfers ? "True" : "False";
-        allowOwnershipTransfers = setting.g();
-      } else if (setting.l("ClientModifiedTime")) {
-        if (setting.p()) return clientModifiedTime.GetText();
-        clientModifiedTime.Set(setting.e());
-      } else if (setting.l("CreateLinkExpiration")) {
-        if (setting.p()) return createLinkExpiration.GetText();
-        createLinkExpiration.Set(setting.e());
-      } else if (setting.l("CreateLinkPassword")) {
-        if (setting.p()) return createLinkPassword.GetText();
-        createLinkPassword.Set(setting.e());
-      } else if (setting.l("CreateLinkVisibility")) {
-        if (setting.p()) return GetCreateLinkVisibility().ToString() ?? "";
-        SetCreateLinkVisibility(setting.W());
-      } else if (setting.l("DateFormat")) {
-        if (setting.p()) return dateFormat.GetText();
-        dateFormat.Set(setting.e());
-      } else if (setting.l("IfRevision")) {
-        if (setting.p()) return GetRevisionId();
-        HasPath(setting.e());
-      } else if (setting.l("IncludeDeleted")) {
-        if (setting.p()) return includeDeleted ? "True" : "False";
-        includeDeleted = setting.g();
-      } else if (setting.l("IncludeMounted")) {
-        if (setting.p()) return includeMounted ? "True" : "False";
-        includeMounted = setting.g();
-      } else if (setting.l("ListRevisionsMode")) {
-        if (setting.p()) return GetListRevisionsMode().ToString() ?? "";
-        SetListRevisionsMode(setting.W());
-      } else if (setting.l("MaxResults")) {
-        if (setting.p()) return GetMaxResults().ToString() ?? "";
-        SetMaxResults(setting.W());
-      } else if (setting.l("MaxRevisionResults")) {
-        if (setting.p()) return ParentNode().ToString() ?? "";
-        SetMaxRevisionResults(setting.W());
-      } else if (setting.l("MaxSearchResults")) {
-        if (setting.p()) return GetMaxSearchResults().ToString() ?? "";
-        SetMaxSearchResults(setting.W());
-      } else if (setting.l("MuteFileUploads")) {
-        if (setting.p()) return muteFileUploads ? "True" : "False";
-        muteFileUploads = setting.g();
-      } else if (setting.l("PermanentlyDelete")) {
-        if (setting.p()) return permanentlyDelete ? "True" : "False";
-        permanentlyDelete = setting.g();
-      } else if (setting.l("RecurseSubfolders")) {
-        if (setting.p()) return recurseSubfolders ? "True" : "False";
-        recurseSubfolders = setting.g();
-      } else if (setting.l("RenameIfExists")) {
-        if (setting.p()) return GetRenameIfExists() ? "True" : "False";
-        SetRenameIfExists(setting.g());
-      } else if (setting.l("ThumbnailFormat")) {
-        if (setting.p()) return GetThumbnailFormat().ToString() ?? "";
-        SetThumbnailFormat(setting.W());
-      } else if (setting.l("ThumbnailMode")) {
-        if (setting.p()) return GetThumbnailMode().ToString() ?? "";
-        SetThumbnailMode(setting.W());
-      } else if (setting.l("ThumbnailSize")) {
-        if (setting.p()) return GetThumbnailSize().ToString() ?? "";
-        SetThumbnailSize(setting.W());
+      } else if (setting.Is("AllowCopySharedFolders")) {
+        if (setting.IsGet()) return allowCopySharedFolders ? "True" : "False";
+        allowCopySharedFolders = setting.BoolValue();
+      } else if (setting.Is("AllowFolderDownloads")) {
+        if (setting.IsGet()) return allowFolderDownloads ? "True" : "False";
+        allowFolderDownloads = setting.BoolValue();
+      } else if (setting.Is("AllowOwnershipTransfers")) {
+        if (setting.IsGet()) return allowOwnershipTransfers ? "True" : "False";
+        allowOwnershipTransfers = setting.BoolValue();
+      } else if (setting.Is("ClientModifiedTime")) {
+        if (setting.IsGet()) return clientModifiedTime.GetText();
+        clientModifiedTime.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkExpiration")) {
+        if (setting.IsGet()) return createLinkExpiration.GetText();
+        createLinkExpiration.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkPassword")) {
+        if (setting.IsGet()) return createLinkPassword.GetText();
+        createLinkPassword.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkVisibility")) {
+        if (setting.IsGet()) return GetCreateLinkVisibility().ToString() ?? "";
+        SetCreateLinkVisibility(setting.IntValue());
+      } else if (setting.Is("DateFormat")) {
+        if (setting.IsGet()) return dateFormat.GetText();
+        dateFormat.Set(setting.GetValue());
+      } else if (setting.Is("IfRevision")) {
+        if (setting.IsGet()) return GetRevisionId();
+        HasPath(setting.GetValue());
+      } else if (setting.Is("IncludeDeleted")) {
+        if (setting.IsGet()) return includeDeleted ? "True" : "False";
+        includeDeleted = setting.BoolValue();
+      } else if (setting.Is("IncludeMounted")) {
+        if (setting.IsGet()) return includeMounted ? "True" : "False";
+        includeMounted = setting.BoolValue();
+      } else if (setting.Is("ListRevisionsMode")) {
+        if (setting.IsGet()) return GetListRevisionsMode().ToString() ?? "";
+        SetListRevisionsMode(setting.IntValue());
+      } else if (setting.Is("MaxResults")) {
+        if (setting.IsGet()) return GetMaxResults().ToString() ?? "";
+        SetMaxResults(setting.IntValue());
+      } else if (setting.Is("MaxRevisionResults")) {
+        if (setting.IsGet()) return ParentNode().ToString() ?? "";
+        SetMaxRevisionResults(setting.IntValue());
+      } else if (setting.Is("MaxSearchResults")) {
+        if (setting.IsGet()) return GetMaxSearchResults().ToString() ?? "";
+        SetMaxSearchResults(setting.IntValue());
+      } else if (setting.Is("MuteFileUploads")) {
+        if (setting.IsGet()) return muteFileUploads ? "True" : "False";
+        muteFileUploads = setting.BoolValue();
+      } else if (setting.Is("PermanentlyDelete")) {
+        if (setting.IsGet()) return permanentlyDelete ? "True" : "False";
+        permanentlyDelete = setting.BoolValue();
+      } else if (setting.Is("RecurseSubfolders")) {
+        if (setting.IsGet()) return recurseSubfolders ? "True" : "False";
+        recurseSubfolders = setting.BoolValue();
+      } else if (setting.Is("RenameIfExists")) {
+        if (setting.IsGet()) return GetRenameIfExists() ? "True" : "False";
+        SetRenameIfExists(setting.BoolValue());
+      } else if (setting.Is("ThumbnailFormat")) {
+        if (setting.IsGet()) return GetThumbnailFormat().ToString() ?? "";
+        SetThumbnailFormat(setting.IntValue());
+      } else if (setting.Is("ThumbnailMode")) {
+        if (setting.IsGet()) return GetThumbnailMode().ToString() ?? "";
+        SetThumbnailMode(setting.IntValue());
+      } else if (setting.Is("ThumbnailSize")) {
+        if (setting.IsGet()) return GetThumbnailSize().ToString() ?? "";
+        SetThumbnailSize(setting.IntValue());
       } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
         return oauth.ProcessSetting(setting);
-      } else if (setting.l("LogLevel")) {
-        if (setting.p()) return base.GetOrSetProperty(setting);
+      } else if (setting.Is("LogLevel")) {
+        if (setting.IsGet()) return base.GetOrSetProperty(setting);
         oauth.ProcessSetting(setting);
         return base.GetOrSetProperty(setting);
       } else return base.GetOrSetProperty(setting);

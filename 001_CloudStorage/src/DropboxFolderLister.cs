@@ -147,12 +147,12 @@ namespace CloudStorage {
             resumeState = 0;
             pending = this.owner.oauthFlow.p(this.request).GetAwaiter();
           }
-          else if (!this.request.H("LogLevel"))
+          else if (!this.request.Matches("LogLevel"))
           {
             resumeState = 4;
             pending = this.owner.GetSettingAsync(this.request).GetAwaiter();
           }
-          else if (this.request.a())
+          else if (this.request.IsQuery())
           {
             resumeState = 1;
             pending = this.owner.GetSettingAsync(this.request).GetAwaiter();
@@ -216,265 +216,265 @@ namespace CloudStorage {
       {
         // The three Account options are answered only when a() holds. Otherwise they fall through
         // every check and reach the request paths in Advance.
-        if (this.request.H("AccountHomeNamespace") && this.request.a())
+        if (this.request.Matches("AccountHomeNamespace") && this.request.IsQuery())
         {
           value = this.owner.requestContext.e();
           return true;
         }
-        if (this.request.H("AccountHomePath") && this.request.a())
+        if (this.request.Matches("AccountHomePath") && this.request.IsQuery())
         {
           value = this.owner.requestContext.T();
           return true;
         }
-        if (this.request.H("AccountRootNamespace") && this.request.a())
+        if (this.request.Matches("AccountRootNamespace") && this.request.IsQuery())
         {
           value = this.owner.requestContext.I();
           return true;
         }
-        if (this.request.H("AllowCopySharedFolders"))
+        if (this.request.Matches("AllowCopySharedFolders"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowCopySharedFolders ? "True" : "False";
             return true;
           }
-          this.owner.allowCopySharedFolders = this.request.T();
+          this.owner.allowCopySharedFolders = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("AllowFolderDownloads"))
+        if (this.request.Matches("AllowFolderDownloads"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowFolderDownloads ? "True" : "False";
             return true;
           }
-          this.owner.allowFolderDownloads = this.request.T();
+          this.owner.allowFolderDownloads = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("AllowOwnershipTransfers"))
+        if (this.request.Matches("AllowOwnershipTransfers"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowOwnershipTransfers ? "True" : "False";
             return true;
           }
-          this.owner.allowOwnershipTransfers = this.request.T();
+          this.owner.allowOwnershipTransfers = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("ClientModifiedTime"))
+        if (this.request.Matches("ClientModifiedTime"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.clientModifiedTime.GetText();
             return true;
           }
-          this.owner.clientModifiedTime.Set(this.request.U());
+          this.owner.clientModifiedTime.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkExpiration"))
+        if (this.request.Matches("CreateLinkExpiration"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.createLinkExpiration.GetText();
             return true;
           }
           // CreateShareLink later sends this buffer as the expires field.
-          this.owner.createLinkExpiration.Set(this.request.U());
+          this.owner.createLinkExpiration.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkPassword"))
+        if (this.request.Matches("CreateLinkPassword"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.createLinkPassword.GetText();
             return true;
           }
           // CreateShareLink sends this buffer as link_password, but only when createLinkVisibility
           // is 2.
-          this.owner.createLinkPassword.Set(this.request.U());
+          this.owner.createLinkPassword.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkVisibility"))
+        if (this.request.Matches("CreateLinkVisibility"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             // Integer options come back as decimal text. A matched option never returns null to
             // the caller.
             value = this.owner.GetCreateLinkVisibility().ToString() ?? "";
             return true;
           }
-          this.owner.SetCreateLinkVisibility(this.request.J());
+          this.owner.SetCreateLinkVisibility(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("DateFormat"))
+        if (this.request.Matches("DateFormat"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.dateFormat.GetText();
             return true;
           }
-          this.owner.dateFormat.Set(this.request.U());
+          this.owner.dateFormat.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("IfRevision"))
+        if (this.request.Matches("IfRevision"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetRevisionId();
             return true;
           }
-          this.owner.SetRevisionId(this.request.U());
+          this.owner.SetRevisionId(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("IncludeDeleted"))
+        if (this.request.Matches("IncludeDeleted"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.isSecure ? "True" : "False";
             return true;
           }
-          this.owner.isSecure = this.request.T();
+          this.owner.isSecure = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("IncludeMounted"))
+        if (this.request.Matches("IncludeMounted"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.includeMounted ? "True" : "False";
             return true;
           }
-          this.owner.includeMounted = this.request.T();
+          this.owner.includeMounted = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("ListRevisionsMode"))
+        if (this.request.Matches("ListRevisionsMode"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetListRevisionsMode().ToString() ?? "";
             return true;
           }
-          this.owner.SetListRevisionsMode(this.request.J());
+          this.owner.SetListRevisionsMode(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxResults"))
+        if (this.request.Matches("MaxResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxResults(this.request.J());
+          this.owner.SetMaxResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxRevisionResults"))
+        if (this.request.Matches("MaxRevisionResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxRevisionResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxRevisionResults(this.request.J());
+          this.owner.SetMaxRevisionResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxSearchResults"))
+        if (this.request.Matches("MaxSearchResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxSearchResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxSearchResults(this.request.J());
+          this.owner.SetMaxSearchResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MuteFileUploads"))
+        if (this.request.Matches("MuteFileUploads"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.muteFileUploads ? "True" : "False";
             return true;
           }
-          this.owner.muteFileUploads = this.request.T();
+          this.owner.muteFileUploads = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("PermanentlyDelete"))
+        if (this.request.Matches("PermanentlyDelete"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.permanentlyDelete ? "True" : "False";
             return true;
           }
-          this.owner.permanentlyDelete = this.request.T();
+          this.owner.permanentlyDelete = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("RecurseSubfolders"))
+        if (this.request.Matches("RecurseSubfolders"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.recurseSubfolders ? "True" : "False";
             return true;
           }
-          this.owner.recurseSubfolders = this.request.T();
+          this.owner.recurseSubfolders = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("RenameIfExists"))
+        if (this.request.Matches("RenameIfExists"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.IsIncludeDeleted() ? "True" : "False";
             return true;
           }
-          this.owner.SetIncludeDeleted(this.request.T());
+          this.owner.SetIncludeDeleted(this.request.GetBool());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailFormat"))
+        if (this.request.Matches("ThumbnailFormat"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailFormat().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailFormat(this.request.J());
+          this.owner.SetThumbnailFormat(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailMode"))
+        if (this.request.Matches("ThumbnailMode"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailMode().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailMode(this.request.J());
+          this.owner.SetThumbnailMode(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailSize"))
+        if (this.request.Matches("ThumbnailSize"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailSize().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailSize(this.request.J());
+          this.owner.SetThumbnailSize(this.request.GetInt());
           value = "";
           return true;
         }

@@ -190,61 +190,61 @@ namespace CloudStorage {
  /// return an empty string. Unknown names go to the base class.
  /// </summary>
  protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest ctx)  {
-	if (ctx.H("APIVersion") && ctx.a())
+	if (ctx.Matches("APIVersion") && ctx.IsQuery())
 		return "2018-03-28";
-	else if (ctx.H("CopyId") && ctx.a())
+	else if (ctx.Matches("CopyId") && ctx.IsQuery())
 		return copyId.GetText();
-	else if (ctx.H("CopyProgress") && ctx.a())
+	else if (ctx.Matches("CopyProgress") && ctx.IsQuery())
 		return copyProgress.GetText();
-	else if (ctx.H("CopyStatus") && ctx.a())
+	else if (ctx.Matches("CopyStatus") && ctx.IsQuery())
 		return copyStatus.GetText();
-	else if (ctx.H("CopyStatusDesc") && ctx.a())
+	else if (ctx.Matches("CopyStatusDesc") && ctx.IsQuery())
 		return copyStatusDescription.GetText();
-	else if (ctx.H("CreateShareQuota")) {
-		if (ctx.a())
+	else if (ctx.Matches("CreateShareQuota")) {
+		if (ctx.IsQuery())
 			return createShareQuota.ToString() ?? "";
 		else
-			createShareQuota = ctx.J();
+			createShareQuota = ctx.GetInt();
 	}
-	else if (ctx.H("DeleteShareSnapshots")) {
-		if (ctx.a())
+	else if (ctx.Matches("DeleteShareSnapshots")) {
+		if (ctx.IsQuery())
 			return deleteShareSnapshots ? "True" : "False";
 		else
-			deleteShareSnapshots = ctx.T();
+			deleteShareSnapshots = ctx.GetBool();
 	}
-	else if (ctx.H("Endpoint")) {
-		if (ctx.a())
+	else if (ctx.Matches("Endpoint")) {
+		if (ctx.IsQuery())
 			return GetEndpointSuffix();
 		else
-			SetEndpointSuffix(ctx.U());
+			SetEndpointSuffix(ctx.GetValue());
 	}
-	else if (ctx.H("FragmentSize") && !ctx.a())
+	else if (ctx.Matches("FragmentSize") && !ctx.IsQuery())
 		return "";
-	else if (ctx.H("LastStringToSign") && ctx.a())
+	else if (ctx.Matches("LastStringToSign") && ctx.IsQuery())
 		return signer.r();
-	else if (ctx.H("MaxResults")) {
-		if (ctx.a())
+	else if (ctx.Matches("MaxResults")) {
+		if (ctx.IsQuery())
 			return GetMaxResults().ToString() ?? "";
 		else
-			SetMaxResults(ctx.J());
+			SetMaxResults(ctx.GetInt());
 	}
-	else if (ctx.H("SendMetadata")) {
-		if (ctx.a())
+	else if (ctx.Matches("SendMetadata")) {
+		if (ctx.IsQuery())
 			return sendMetadata ? "True" : "False";
 		else
-			sendMetadata = ctx.T();
+			sendMetadata = ctx.GetBool();
 	}
-	else if (ctx.H("SendMetadataOnCopy")) {
-		if (ctx.a())
+	else if (ctx.Matches("SendMetadataOnCopy")) {
+		if (ctx.IsQuery())
 			return sendMetadataOnCopy ? "True" : "False";
 		else
-			sendMetadataOnCopy = ctx.T();
+			sendMetadataOnCopy = ctx.GetBool();
 	}
-	else if (ctx.H("SharedAccessSignature")) {
-		if (ctx.a())
+	else if (ctx.Matches("SharedAccessSignature")) {
+		if (ctx.IsQuery())
 			return sharedAccessSignature.GetText();
 		else
-			sharedAccessSignature.Set(ctx.U());
+			sharedAccessSignature.Set(ctx.GetValue());
 	}
 	else
 		return await base.ExecuteBaseRequestAsync(ctx);

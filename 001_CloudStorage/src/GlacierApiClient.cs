@@ -216,179 +216,179 @@ namespace CloudStorage
 		protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest request)
 		{
 			string result;
-			if (request.H("RequestId") && request.a())
+			if (request.Matches("RequestId") && request.IsQuery())
 			{
 				result = requestId.GetText();
 			}
-			else if (request.H("LocationURI") && request.a())
+			else if (request.Matches("LocationURI") && request.IsQuery())
 			{
 				result = locationUri.GetText();
 			}
-			else if (request.H("IsVaultPaged") && request.a())
+			else if (request.Matches("IsVaultPaged") && request.IsQuery())
 			{
 				result = HasMoreVaults() ? "True" : "False";
 			}
-			else if (request.H("IsJobPaged") && request.a())
+			else if (request.Matches("IsJobPaged") && request.IsQuery())
 			{
 				result = HasMoreJobs() ? "True" : "False";
 			}
-			else if (request.H("IsPartPaged") && request.a())
+			else if (request.Matches("IsPartPaged") && request.IsQuery())
 			{
 				result = HasMoreParts() ? "True" : "False";
 			}
-			else if (request.H("IsMultipartUploadPaged") && request.a())
+			else if (request.Matches("IsMultipartUploadPaged") && request.IsQuery())
 			{
 				result = HasMoreUploads() ? "True" : "False";
 			}
-			else if (request.H("MaxListVaultResults"))
+			else if (request.Matches("MaxListVaultResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxVaultResults.ToString() ?? "";
 				}
 				else
 				{
-					maxVaultResults = request.J();
+					maxVaultResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListJobResults"))
+			else if (request.Matches("MaxListJobResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxJobResults.ToString() ?? "";
 				}
 				else
 				{
-					maxJobResults = request.J();
+					maxJobResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListPartResults"))
+			else if (request.Matches("MaxListPartResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxPartResults.ToString() ?? "";
 				}
 				else
 				{
-					maxPartResults = request.J();
+					maxPartResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListMultipartUploadResults"))
+			else if (request.Matches("MaxListMultipartUploadResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxUploadResults.ToString() ?? "";
 				}
 				else
 				{
-					maxUploadResults = request.J();
+					maxUploadResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobRetrievalByteRange"))
+			else if (request.Matches("JobRetrievalByteRange"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = retrievalByteRange.GetText();
 				}
 				else
 				{
-					retrievalByteRange.Set(request.U());
+					retrievalByteRange.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobOutputByteRange"))
+			else if (request.Matches("JobOutputByteRange"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = outputByteRange.GetText();
 				}
 				else
 				{
-					outputByteRange.Set(request.U());
+					outputByteRange.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobDescription"))
+			else if (request.Matches("JobDescription"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobDescription.GetText();
 				}
 				else
 				{
-					jobDescription.Set(request.U());
+					jobDescription.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobInventoryFormat"))
+			else if (request.Matches("JobInventoryFormat"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobInventoryFormat.ToString() ?? "";
 				}
 				else
 				{
-					jobInventoryFormat = request.J();
+					jobInventoryFormat = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("PartSize"))
+			else if (request.Matches("PartSize"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = partSize.ToString() ?? "";
 				}
 				else
 				{
-					partSize = request.J();
+					partSize = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobCompletionFilter"))
+			else if (request.Matches("JobCompletionFilter"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobCompletionFilter.ToString() ?? "";
 				}
 				else
 				{
-					jobCompletionFilter = request.J();
+					jobCompletionFilter = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobStatusFilter"))
+			else if (request.Matches("JobStatusFilter"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobStatusFilter.ToString() ?? "";
 				}
 				else
 				{
-					jobStatusFilter = request.J();
+					jobStatusFilter = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("URL"))
+			else if (request.Matches("URL"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = GetUrl();
 				}
 				else
 				{
-					SetEncryptionKey(request.U());
+					SetEncryptionKey(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("RawRequest") || request.H("FullRequest"))
+			else if (request.Matches("RawRequest") || request.Matches("FullRequest"))
 			{
 				if (!eG())
 					throw new ApiException(602, "You must set TransferredRequest to On first.");
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = StringUtil2.VY(c) + StringUtil2.VY(fqq.M());
 				}
@@ -397,9 +397,9 @@ namespace CloudStorage
 					result = "";
 				}
 			}
-			else if (request.H("RawResponse") || request.H("FullResponse"))
+			else if (request.Matches("RawResponse") || request.Matches("FullResponse"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.Vm(tb());
 				}
@@ -408,11 +408,11 @@ namespace CloudStorage
 					result = "";
 				}
 			}
-			else if (request.H("LastCanonicalRequest") && request.a())
+			else if (request.Matches("LastCanonicalRequest") && request.IsQuery())
 			{
 				result = signer.M();
 			}
-			else if (request.H("LastStringToSign") && request.a())
+			else if (request.Matches("LastStringToSign") && request.IsQuery())
 			{
 				result = signer.H();
 			}

@@ -12,584 +12,584 @@ namespace CloudStorage
         /// </summary>
         private async System.Threading.Tasks.Task<string> HttpOptionAsync(CommandRequest v)
         {
-			if (v.H("UsePlatformHTTPClient"))
+			if (v.Matches("UsePlatformHTTPClient"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.tt().ToString();
 				}
-				this.iM(v.T());
+				this.iM(v.GetBool());
 				return "";
 			}
-			else if (v.H("HttpVersion"))
+			else if (v.Matches("HttpVersion"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.tQ();
 				}
-				this.ia(v.e());
+				this.ia(v.GetValue());
 				return "";
 			}
-			else if (v.H("UseChunkedEncoding"))
+			else if (v.Matches("UseChunkedEncoding"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fos.ToString();
 				}
-				this.iL(v.T());
+				this.iL(v.GetBool());
 				return "";
 			}
-			else if (v.H("IgnoreInvalidChunkHeaders"))
+			else if (v.Matches("IgnoreInvalidChunkHeaders"))
 			{
 				// This name is accepted but has no effect. Reads and writes both return "".
 				return "";
 			}
-			else if (v.H("AllowHTTPCompression"))
+			else if (v.Matches("AllowHTTPCompression"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.eY().ToString();
 				}
-				this.iP(v.T());
+				this.iP(v.GetBool());
 				return "";
 			}
-			else if (v.H("UserAgent"))
+			else if (v.Matches("UserAgent"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.er();
 				}
-				this.id(v.e());
+				this.id(v.GetValue());
 				return "";
 			}
-			else if (v.H("Authorization"))
+			else if (v.Matches("Authorization"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					// The pending iq(false) call is waited on before the value is read.
 					AsyncHelper.J(this.iq(false));
 					return this.dy();
 				}
-				this.GB(v.e());
+				this.GB(v.GetValue());
 				return "";
 			}
-			else if (v.H("AuthorizationString"))
+			else if (v.Matches("AuthorizationString"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					// The same wait as for Authorization is done before this read.
 					AsyncHelper.J(this.iq(false));
 					return this.e();
 				}
-				this.q(v.e());
+				this.q(v.GetValue());
 				return "";
 			}
-			else if (v.H("TransferredDataLimit") || v.H("MaxTransferredData"))
+			else if (v.Matches("TransferredDataLimit") || v.Matches("MaxTransferredData"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqp.ToString();
 				}
-				this.fqp = v.K();
+				this.fqp = v.GetLong();
 				return "";
 			}
-			else if (v.H("TransferredData") && v.a())
+			else if (v.Matches("TransferredData") && v.IsQuery())
 			{
 				return StringUtil2.Vb(this.tb());
 			}
-			else if (v.H("ResetTransferredData") && v.a())
+			else if (v.Matches("ResetTransferredData") && v.IsQuery())
 			{
 				this.to();
 				return "";
 			}
-			else if (v.H("TransferredHeaders") && v.a())
+			else if (v.Matches("TransferredHeaders") && v.IsQuery())
 			{
 				return this.tL();
 			}
-			else if (v.H("StatusLine") && v.a())
+			else if (v.Matches("StatusLine") && v.IsQuery())
 			{
 				return this.te();
 			}
-			else if (v.H("TransferredRequest"))
+			else if (v.Matches("TransferredRequest"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.em() ?? "";
 				}
 				// The flag is set only when the value matches "On" according to StringUtil2.my.
-				this.Lz(StringUtil2.my(v.U(), "On"));
+				this.Lz(StringUtil2.my(v.GetValue(), "On"));
 				return "";
 			}
-			else if (v.H("SentHeaders") && v.a())
+			else if (v.Matches("SentHeaders") && v.IsQuery())
 			{
 				// This returns "" when c is null; otherwise c is formatted together with the
 				// SecureHeaderFields list in eI.
 				return this.c == null ? "" : this.C(StringUtil2.Vb(this.c), this.eI);
 			}
-			else if (v.H("SecureHeaderFields"))
+			else if (v.Matches("SecureHeaderFields"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.eI;
 				}
-				this.eI = v.U();
+				this.eI = v.GetValue();
 				return "";
 			}
-			else if (v.H("ReturnedContentType") && v.a())
+			else if (v.Matches("ReturnedContentType") && v.IsQuery())
 			{
 				return this.ek();
 			}
-			else if (v.H("KeepAlive"))
+			else if (v.Matches("KeepAlive"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.AQ().ToString();
 				}
-				this.AA(v.T());
+				this.AA(v.GetBool());
 				return "";
 			}
-			else if (v.H("ProxyAuthScheme"))
+			else if (v.Matches("ProxyAuthScheme"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.v().ToString();
 				}
-				this.fqv.I(v.J());
+				this.fqv.I(v.GetInt());
 				return "";
 			}
-			else if (v.H("ProxyAuthorization"))
+			else if (v.Matches("ProxyAuthorization"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.a();
 				}
-				this.fqv.T(v.e());
+				this.fqv.T(v.GetValue());
 				return "";
 			}
-			else if (v.H("ProxyPassword"))
+			else if (v.Matches("ProxyPassword"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.q();
 				}
-				this.fqv.W(v.e());
+				this.fqv.W(v.GetValue());
 				return "";
 			}
-			else if (v.H("ProxyUser"))
+			else if (v.Matches("ProxyUser"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.o();
 				}
-				this.fqv.M(v.e());
+				this.fqv.M(v.GetValue());
 				return "";
 			}
-			else if (v.H("ProxyServer"))
+			else if (v.Matches("ProxyServer"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.D();
 				}
-				this.fqv.Y(v.e());
+				this.fqv.Y(v.GetValue());
 				return "";
 			}
-			else if (v.H("ProxyPort"))
+			else if (v.Matches("ProxyPort"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.l().ToString();
 				}
-				this.fqv.p(v.J());
+				this.fqv.p(v.GetInt());
 				return "";
 			}
-			else if (v.H("ProxySSL"))
+			else if (v.Matches("ProxySSL"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.U().ToString();
 				}
-				this.fqv.x(v.J());
+				this.fqv.x(v.GetInt());
 				return "";
 			}
-			else if (v.H("ProxyKerberosSPN"))
+			else if (v.Matches("ProxyKerberosSPN"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqv.T();
 				}
-				this.fqv.q(v.e());
+				this.fqv.q(v.GetValue());
 				return "";
 			}
-			else if (v.H("IfModifiedSince"))
+			else if (v.Matches("IfModifiedSince"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.eZ();
 				}
-				this.iV(v.U());
+				this.iV(v.GetValue());
 				return "";
 			}
-			else if (v.H("LocalFile"))
+			else if (v.Matches("LocalFile"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.M();
 				}
-				((FormUploader)this).a(v.U());
+				((FormUploader)this).a(v.GetValue());
 				return "";
 			}
-			else if (v.H("MaxHTTPCookies"))
+			else if (v.Matches("MaxHTTPCookies"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqx.ToString();
 				}
-				this.fqx = v.J();
+				this.fqx = v.GetInt();
 				return "";
 			}
-			else if (v.H("MaxHeaders"))
+			else if (v.Matches("MaxHeaders"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqy.ToString();
 				}
-				this.fqy = v.J();
+				this.fqy = v.GetInt();
 				return "";
 			}
-			else if (v.H("AcceptEncoding"))
+			else if (v.Matches("AcceptEncoding"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fpi ?? "";
 				}
-				this.fpi = v.e();
+				this.fpi = v.GetValue();
 				return "";
 			}
-			else if (v.H("EncodeURL"))
+			else if (v.Matches("EncodeURL"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.ea().ToString();
 				}
-				this.iE(v.T());
+				this.iE(v.GetBool());
 				return "";
 			}
-			else if (v.H("EncodeQueryString"))
+			else if (v.Matches("EncodeQueryString"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fpc.ToString();
 				}
-				this.fpc = v.T();
+				this.fpc = v.GetBool();
 				return "";
 			}
-			else if (v.H("EncodeRedirectLocation"))
+			else if (v.Matches("EncodeRedirectLocation"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.A.ToString();
 				}
-				this.A = v.T();
+				this.A = v.GetBool();
 				return "";
 			}
-			else if (v.H("GetOn302Redirect"))
+			else if (v.Matches("GetOn302Redirect"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fpd.ToString();
 				}
-				this.fpd = v.T();
+				this.fpd = v.GetBool();
 				return "";
 			}
-			else if (v.H("AbsoluteURI"))
+			else if (v.Matches("AbsoluteURI"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frb.ToString();
 				}
-				this.frb = v.T();
+				this.frb = v.GetBool();
 				return "";
 			}
-			else if (v.H("AuthenticateAfterHeader"))
+			else if (v.Matches("AuthenticateAfterHeader"))
 			{
 				// This is stored inverted in fpy, the same field PreAuthenticate uses. Setting
 				// either name changes what the other reports.
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return (!this.fpy).ToString();
 				}
 				// The stored value is inverted, so writing True here makes PreAuthenticate read
 				// False.
-				this.fpy = !v.T();
+				this.fpy = !v.GetBool();
 				return "";
 			}
-			else if (v.H("PreAuthenticate"))
+			else if (v.Matches("PreAuthenticate"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fpy.ToString();
 				}
-				this.fpy = v.T();
+				this.fpy = v.GetBool();
 				return "";
 			}
-			else if (v.H("Append"))
+			else if (v.Matches("Append"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fps.ToString();
 				}
-				this.fps = v.T();
+				this.fps = v.GetBool();
 				return "";
 			}
-			else if (v.H("PostDataAfterNegotiate"))
+			else if (v.Matches("PostDataAfterNegotiate"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fpz.ToString();
 				}
-				this.fpz = v.T();
+				this.fpz = v.GetBool();
 				return "";
 			}
-			else if (v.H("DontClearCookiesOnUrlChange"))
+			else if (v.Matches("DontClearCookiesOnUrlChange"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqa.ToString();
 				}
-				this.fqa = v.T();
+				this.fqa = v.GetBool();
 				return "";
 			}
-			else if (v.H("FollowRedirects"))
+			else if (v.Matches("FollowRedirects"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.tX().ToString();
 				}
-				this.iS(v.J());
+				this.iS(v.GetInt());
 				return "";
 			}
-			else if (v.H("MaxRedirectAttempts"))
+			else if (v.Matches("MaxRedirectAttempts"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frc.ToString();
 				}
-				this.frc = v.J();
+				this.frc = v.GetInt();
 				return "";
 			}
-			else if (v.H("HttpCookies"))
+			else if (v.Matches("HttpCookies"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.eM ?? "";
 				}
-				this.eM = v.e();
+				this.eM = v.GetValue();
 				return "";
 			}
-			else if (v.H("BytesTransferred") && v.a())
+			else if (v.Matches("BytesTransferred") && v.IsQuery())
 			{
 				return this.fon.ToString();
 			}
-			else if (v.H("ChunkSize"))
+			else if (v.Matches("ChunkSize"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frd.ToString();
 				}
-				this.frd = v.J();
+				this.frd = v.GetInt();
 				// The chunk size is stored in frd and also pushed to fqf, so later changes must
 				// keep the two in step.
 				this.fqf.x(this.frd);
 				return "";
 			}
-			else if (v.H("AllowIdenticalRedirectURL"))
+			else if (v.Matches("AllowIdenticalRedirectURL"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frf.ToString();
 				}
-				this.frf = v.T();
+				this.frf = v.GetBool();
 				return "";
 			}
-			else if (v.H("ProxyAuthenticateAfterHeader"))
+			else if (v.Matches("ProxyAuthenticateAfterHeader"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 // This is stored inverted in fqb; a read returns the negation.
 					 return (!this.fqb).ToString();
 				}
-				this.fqb = !v.T();
+				this.fqb = !v.GetBool();
 				return "";
 			}
-			else if (v.H("SpnegoSecurityData"))
+			else if (v.Matches("SpnegoSecurityData"))
 			{
 				// Only a write whose value matches "kerberos" goes to tS. Reads and all other
 				// values go to tV.
-				if (!v.a() && StringUtil2.my(v.e(), "kerberos"))
+				if (!v.IsQuery() && StringUtil2.my(v.GetValue(), "kerberos"))
 				{
 					return await this.tS();
 				}
 				return await this.tV();
 			}
-			else if (v.H("OtherHeaders"))
+			else if (v.Matches("OtherHeaders"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.GetOtherHeaders() ?? "";
 				}
-				this.SetOtherHeaders(v.e());
+				this.SetOtherHeaders(v.GetValue());
 				return "";
 			}
-			else if (v.H("KerberosToken") && !v.a())
+			else if (v.Matches("KerberosToken") && !v.IsQuery())
 			{
 				this.ig(2);
-				this.GB("Negotiate " + v.U());
+				this.GB("Negotiate " + v.GetValue());
 				return "";
 			}
-			else if (v.H("NegotiatedHTTPVersion") && v.a())
+			else if (v.Matches("NegotiatedHTTPVersion") && v.IsQuery())
 			{
 				return this.X;
 			}
-			else if (v.H("LogLevel"))
+			else if (v.Matches("LogLevel"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.y().ToString();
 				}
-				this.y(v.J());
+				this.y(v.GetInt());
 				return "";
 			}
-			else if (v.H("AllowNTLMFallback"))
+			else if (v.Matches("AllowNTLMFallback"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frh.ToString();
 				}
-				this.frh = v.T();
+				this.frh = v.GetBool();
 				return "";
 			}
-			else if (v.H("AllowHTTPFallback"))
+			else if (v.Matches("AllowHTTPFallback"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fri.ToString();
 				}
-				this.fri = v.T();
+				this.fri = v.GetBool();
 				return "";
 			}
-			else if (v.H("HTTP2HeadersWithoutIndexing"))
+			else if (v.Matches("HTTP2HeadersWithoutIndexing"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqf.T();
 				}
-				this.fqf.g(v.e());
+				this.fqf.g(v.GetValue());
 				return "";
 			}
-			else if (v.H("UseInternalKerberos"))
+			else if (v.Matches("UseInternalKerberos"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frk.ToString();
 				}
-				this.frk = v.T();
+				this.frk = v.GetBool();
 				return "";
 			}
-			else if (v.H("KerberosKeytabFile"))
+			else if (v.Matches("KerberosKeytabFile"))
 			{
 				// The keytab and encryption-type settings are handed whole to frl.G, for both
 				// reads and writes.
 				return await this.frl.G(v);
 			}
-			else if (v.H("KerberosEncryptionTypes"))
+			else if (v.Matches("KerberosEncryptionTypes"))
 			{
 				return await this.frl.G(v);
 			}
-			else if (v.H("KerberosUseTCP"))
+			else if (v.Matches("KerberosUseTCP"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.g().ToString();
 				}
-				this.frl.M(v.T());
+				this.frl.M(v.GetBool());
 				return "";
 			}
-			else if (v.H("KerberosCredentialsCacheFile"))
+			else if (v.Matches("KerberosCredentialsCacheFile"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.e();
 				}
-				this.frl.Y(v.e());
+				this.frl.Y(v.GetValue());
 				return "";
 			}
-			else if (v.H("KerberosTGSKDCHost"))
+			else if (v.Matches("KerberosTGSKDCHost"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.a();
 				}
-				this.frl.S(v.e());
+				this.frl.S(v.GetValue());
 				return "";
 			}
-			else if (v.H("KerberosTGSKDCPort"))
+			else if (v.Matches("KerberosTGSKDCPort"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.W().ToString();
 				}
-				this.frl.o(v.J());
+				this.frl.o(v.GetInt());
 				return "";
 			}
-			else if (v.H("KerberosTGSRealm") || v.H("KerberosServiceRealm"))
+			else if (v.Matches("KerberosTGSRealm") || v.Matches("KerberosServiceRealm"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.cj();
 				}
-				this.frl.K(v.e());
+				this.frl.K(v.GetValue());
 				return "";
 			}
-			else if (v.H("KerberosKDCPort"))
+			else if (v.Matches("KerberosKDCPort"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.Y().ToString();
 				}
-				this.frl.U(v.J());
+				this.frl.U(v.GetInt());
 				return "";
 			}
-			else if (v.H("KerberosAutoRefreshToken"))
+			else if (v.Matches("KerberosAutoRefreshToken"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.cc().ToString();
 				}
-				this.frl.T(v.T());
+				this.frl.T(v.GetBool());
 				return "";
 			}
-			else if (v.H("KerberosMaxAuthRetryCount"))
+			else if (v.Matches("KerberosMaxAuthRetryCount"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frl.cf().ToString();
 				}
-				this.frl.g(v.J());
+				this.frl.g(v.GetInt());
 				return "";
 			}
-			else if (v.H("KerberosGSSChecksum"))
+			else if (v.Matches("KerberosGSSChecksum"))
 			{
 				// These Kerberos options are passed to frl as "Name" to read or "Name=value" to
 				// write. A write falls through to the final return "".
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("GSSChecksum");
 				}
-				await ((CharsetHolder)this.frl).J("GSSChecksum=" + v.e());
+				await ((CharsetHolder)this.frl).J("GSSChecksum=" + v.GetValue());
 			}
-			else if (v.H("KerberosIncludePAC"))
+			else if (v.Matches("KerberosIncludePAC"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("IncludePAC");
 				}
@@ -598,186 +598,186 @@ namespace CloudStorage
 				// here changes both of those settings.
 				this.frk = true;
 				this.frl.M(true);
-				await ((CharsetHolder)this.frl).J("IncludePAC=" + v.T());
+				await ((CharsetHolder)this.frl).J("IncludePAC=" + v.GetBool());
 			}
-			else if (v.H("KerberosIntermediateTGSCount"))
+			else if (v.Matches("KerberosIntermediateTGSCount"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("IntermediateTGSCount");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSCount=" + v.J());
+				await ((CharsetHolder)this.frl).J("IntermediateTGSCount=" + v.GetInt());
 			}
-			else if (v.H("KerberosIntermediateTGSKDCHosts"))
+			else if (v.Matches("KerberosIntermediateTGSKDCHosts"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts=" + v.e());
+				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts=" + v.GetValue());
 			}
-			else if (v.H("KerberosIntermediateTGSKDCPorts"))
+			else if (v.Matches("KerberosIntermediateTGSKDCPorts"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts=" + v.J());
+				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts=" + v.GetInt());
 			}
-			else if (v.H("KerberosIntermediateTGSRealms"))
+			else if (v.Matches("KerberosIntermediateTGSRealms"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					return await ((CharsetHolder)this.frl).J("IntermediateTGSRealms");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSRealms=" + v.e());
+				await ((CharsetHolder)this.frl).J("IntermediateTGSRealms=" + v.GetValue());
 			}
-			else if (v.H("RetryErrorCodes"))
+			else if (v.Matches("RetryErrorCodes"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.frm;
 				}
-				this.frm = v.U();
+				this.frm = v.GetValue();
 				return "";
 			}
-			else if (v.H("UseIDNs"))
+			else if (v.Matches("UseIDNs"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fot.ToString();
 				}
-				this.fot = v.T();
+				this.fot = v.GetBool();
 				return "";
 			}
-			else if (v.H("PreserveConnection"))
+			else if (v.Matches("PreserveConnection"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.B.ToString();
 				}
-				this.B = v.T();
+				this.B = v.GetBool();
 				return "";
 			}
-			else if (v.H("FireTransferForProxyAuthErrors"))
+			else if (v.Matches("FireTransferForProxyAuthErrors"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fov.ToString();
 				}
-				this.fov = v.T();
+				this.fov = v.GetBool();
 				return "";
 			}
-			else if (v.H("AlwaysFireStartTransfer"))
+			else if (v.Matches("AlwaysFireStartTransfer"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fou.ToString();
 				}
-				this.fou = v.T();
+				this.fou = v.GetBool();
 				return "";
 			}
-			else if (v.H("UsePlatformDeflate"))
+			else if (v.Matches("UsePlatformDeflate"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fra.e().ToString();
 				}
-				this.fra.C(v.T());
+				this.fra.C(v.GetBool());
 				return "";
 			}
-			else if (v.H("CompressHTTPRequest"))
+			else if (v.Matches("CompressHTTPRequest"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fra.J().ToString();
 				}
-				this.fra.U(v.T());
+				this.fra.U(v.GetBool());
 				return "";
 			}
-			else if (v.H("CalculateAuthorization"))
+			else if (v.Matches("CalculateAuthorization"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.calculateAuthorization.ToString();
 				}
-				this.calculateAuthorization = v.T();
+				this.calculateAuthorization = v.GetBool();
 				return "";
 			}
-			else if (v.H("InBufferSize"))
+			else if (v.Matches("InBufferSize"))
 			{
 				// A write is stored in fqt first and is then also passed to qL. Both reads and
 				// writes end up in the general handler as well.
-				if (!v.a())
+				if (!v.IsQuery())
 				{
-					this.fqt.e(v.J());
+					this.fqt.e(v.GetInt());
 				}
 				return await this.qL(v);
 			}
-			else if (v.H("HTTP2LocalWindowSize"))
+			else if (v.Matches("HTTP2LocalWindowSize"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqf.q().ToString();
 				}
-				this.fqf.b(v.J());
+				this.fqf.b(v.GetInt());
 				return "";
 			}
-			else if (v.H("ReuseDigest"))
+			else if (v.Matches("ReuseDigest"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqc.ToString();
 				}
-				this.fqc = v.T();
+				this.fqc = v.GetBool();
 				return "";
 			}
-			else if (v.H("HTTP2KeepaliveInterval"))
+			else if (v.Matches("HTTP2KeepaliveInterval"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqf.b().ToString();
 				}
-				this.fqf.e(v.J());
+				this.fqf.e(v.GetInt());
 				return "";
 			}
-			else if (v.H("FallBackToHttpProxy"))
+			else if (v.Matches("FallBackToHttpProxy"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.L.ToString();
 				}
-				this.L = v.T();
+				this.L = v.GetBool();
 				return "";
 			}
-			else if (v.H("Http3EnableQUICLogs"))
+			else if (v.Matches("Http3EnableQUICLogs"))
 			{
 				// This throws error 702 when fqg is null, on reads as well as writes.
 				if (this.fqg == null)
 				{
 					throw new ApiException(702, "Please set HTTPVersion to 3 before using the feature.");
 				}
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.fqg.e().ToString();
 				}
-				this.fqg.K(v.T());
+				this.fqg.K(v.GetBool());
 				return "";
 			}
-			else if (v.H("UseProxyAutoConfigURL"))
+			else if (v.Matches("UseProxyAutoConfigURL"))
 			{
-				if (v.a())
+				if (v.IsQuery())
 				{
 					 return this.pd.ToString();
 				}
-				this.pd = v.T();
+				this.pd = v.GetBool();
 				return "";
 			}
 			else
 			{
 				// The SSLNegotiated* names go to fqg only when fpo is exactly "3.0". In every
 				// other case, including those names under other versions, they go to qL.
-				if (!this.fpo.Equals("3.0") || (!v.H("SSLNegotiatedVersion") && !v.H("SSLNegotiatedCipher") && !v.H("SSLNegotiatedCipherEncAlg") && !v.H("SSLNegotiatedCipherSuite") && !v.H("SSLNegotiatedKeySize") && !v.H("SSLNegotiatedKeyExchange") && !v.H("SSLNegotiatedKeyExchangeSize")))
+				if (!this.fpo.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
 				{
 					return await this.qL(v);
 				}

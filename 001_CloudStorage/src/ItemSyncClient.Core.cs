@@ -474,92 +474,92 @@ AddHeaderIfValue("type", userListType.GetText());
  /// </summary>
  internal async Task<string> ResolveParameterAsync(CommandRequest request) {
  string result;
- if (request.H("IncludeDeletedItems")) {
-   if (request.a()) {
+ if (request.Matches("IncludeDeletedItems")) {
+   if (request.IsQuery()) {
      result = this.includeDeleted ? "True" : "False";
    }
    else {
-     this.includeDeleted = request.T();
+     this.includeDeleted = request.GetBool();
      result = "";
    }
  }
- else if (request.H("IncludeExpiredLinks")) {
-   if (request.a()) {
+ else if (request.Matches("IncludeExpiredLinks")) {
+   if (request.IsQuery()) {
      result = includeExpiredLinks ? "True" : "False";
    }
    else {
-     includeExpiredLinks = request.T();
+     includeExpiredLinks = request.GetBool();
      result = "";
    }
  }
- else if (request.H("DeleteUserCompletely")) {
-   if (request.a()) {
+ else if (request.Matches("DeleteUserCompletely")) {
+   if (request.IsQuery()) {
      result = deleteUserCompletely ? "True" : "False";
    }
    else {
-     deleteUserCompletely = request.T();
+     deleteUserCompletely = request.GetBool();
      result = "";
    }
  }
- else if (request.H("ListUsersType")) {
-   if (request.a()) {
+ else if (request.Matches("ListUsersType")) {
+   if (request.IsQuery()) {
      result = userListType.GetText();
    }
    else {
-     userListType.Set(request.U());
+     userListType.Set(request.GetValue());
      result = "";
    }
  }
- else if (request.H("CreatePermissionNotify")) {
-   if (request.a()) {
+ else if (request.Matches("CreatePermissionNotify")) {
+   if (request.IsQuery()) {
      result = notifyOnPermission ? "True" : "False";
    }
    else {
-     notifyOnPermission = request.T();
+     notifyOnPermission = request.GetBool();
      result = "";
    }
  }
- else if (request.H("CreatePermissionNotifyMessage")) {
-   if (request.a()) {
+ else if (request.Matches("CreatePermissionNotifyMessage")) {
+   if (request.IsQuery()) {
      result = this.permissionMessage.GetText();
    }
    else {
-     this.permissionMessage.Set(request.U());
+     this.permissionMessage.Set(request.GetValue());
      result = "";
    }
  }
- else if (request.H("DeleteChildItemsPermanently")) {
-   if (request.a()) {
+ else if (request.Matches("DeleteChildItemsPermanently")) {
+   if (request.IsQuery()) {
      result = deletePermanently ? "True" : "False";
    }
    else {
-     deletePermanently = request.T();
+     deletePermanently = request.GetBool();
      result = "";
    }
  }
- else if (request.H("ForceSync")) {
-   if (request.a()) {
+ else if (request.Matches("ForceSync")) {
+   if (request.IsQuery()) {
      result = this.forceSync ? "True" : "False";
    }
    else {
-     this.forceSync = request.T();
+     this.forceSync = request.GetBool();
      result = "";
    }
  }
- else if (request.H("SearchPageSize")) {
-   if (request.a()) {
+ else if (request.Matches("SearchPageSize")) {
+   if (request.IsQuery()) {
      result = g().ToString() ?? "";
    }
    else {
-    U(request.J());
+    U(request.GetInt());
      result = "";
    }
  }
  else if (eue != null && eue.r(request)) {
    result = await eue.p(request);
  }
- else if (request.H("LogLevel")) {
-   if (request.a()) {
+ else if (request.Matches("LogLevel")) {
+   if (request.IsQuery()) {
      result = await this.GetBaseValueAsync(request);
    }
    else {

@@ -329,217 +329,217 @@ namespace CloudStorage
 		protected internal override async Task<string> ProcessOptionAsync(CommandRequest request)
 		{
 			string text;
-			if (request.H("HTMLComments") || request.H("ErrorOnEmptyAttr") || request.H("CheckPendingException") || request.H("CurrentElementOffset") || request.H("ValidateLessThanSign") || request.H("AllowReservedCharacters"))
+			if (request.Matches("HTMLComments") || request.Matches("ErrorOnEmptyAttr") || request.Matches("CheckPendingException") || request.Matches("CurrentElementOffset") || request.Matches("ValidateLessThanSign") || request.Matches("AllowReservedCharacters"))
 			{
 				text = await parser.ProcessOptionAsync(request);
 				return text;
 			}
-			if (request.H("IgnoreBadAttributePrefixes"))
+			if (request.Matches("IgnoreBadAttributePrefixes"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.W();
 				}
-				parser.jx(request.T());
+				parser.jx(request.GetBool());
 				return "";
 			}
-			if (request.H("IgnoreBadElementPrefixes"))
+			if (request.Matches("IgnoreBadElementPrefixes"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.a();
 				}
-				parser.jj(request.T());
+				parser.jj(request.GetBool());
 				return "";
 			}
-			if (request.H("CacheContent"))
+			if (request.Matches("CacheContent"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.iK();
 				}
-				parser.jK(request.T());
+				parser.jK(request.GetBool());
 				return "";
 			}
-			if (request.H("ResolveXPathOnSet"))
+			if (request.Matches("ResolveXPathOnSet"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.g();
 				}
-				parser.S(request.T());
+				parser.S(request.GetBool());
 				return "";
 			}
-			if (request.H("CustomNamespace"))
+			if (request.Matches("CustomNamespace"))
 			{
 				// Reading CustomNamespace always yields "".
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "";
 				}
-				parser.n(request.U());
+				parser.n(request.GetValue());
 				return "";
 			}
-			if (request.H("PreserveWhitespace"))
+			if (request.Matches("PreserveWhitespace"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.v();
 				}
-				parser.H(request.T());
+				parser.H(request.GetBool());
 				return "";
 			}
 			// HasXPath only answers a query; in the other mode it falls through to later checks.
-			if (request.H("HasXPath") && !request.a())
+			if (request.Matches("HasXPath") && !request.IsQuery())
 			{
-				return "" + parser.jn(request.U());
+				return "" + parser.jn(request.GetValue());
 			}
-			if (request.H("AllowLeadingDigit"))
+			if (request.Matches("AllowLeadingDigit"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.iu();
 				}
-				parser.jL(request.T());
+				parser.jL(request.GetBool());
 				return "";
 			}
-			if (request.H("FlushOnEOL"))
+			if (request.Matches("FlushOnEOL"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.iB();
 				}
-				parser.ju(request.T());
+				parser.ju(request.GetBool());
 				return "";
 			}
 			// XContents is handled only in the read mode; a set falls through to the base class.
-			if (request.H("XContents") && request.a())
+			if (request.Matches("XContents") && request.IsQuery())
 			{
 				return parser.ij();
 			}
-			if (request.H("CloseInputStreamAfterProcess"))
+			if (request.Matches("CloseInputStreamAfterProcess"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + closeInputStreamAfterProcess;
 				}
-				closeInputStreamAfterProcess = request.T();
+				closeInputStreamAfterProcess = request.GetBool();
 				return "";
 			}
 			// CloseStream and CloseOutputStreamAfterProcess are two names for one flag. It is read
 			// when output starts, so a change applies to the next document.
-			if (request.H("CloseStream") || request.H("CloseOutputStreamAfterProcess"))
+			if (request.Matches("CloseStream") || request.Matches("CloseOutputStreamAfterProcess"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + closeOutputStream;
 				}
-				closeOutputStream = request.T();
+				closeOutputStream = request.GetBool();
 				return "";
 			}
-			if (request.H("QuoteChar"))
+			if (request.Matches("QuoteChar"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + writer.b();
 				}
 				// Only the first character of the value is used; an empty value throws
 				// IndexOutOfRangeException.
-				writer.r(request.U()[0]);
+				writer.r(request.GetValue()[0]);
 				return "";
 			}
-			if (request.H("EOL"))
+			if (request.Matches("EOL"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + writer.p();
 				}
-				writer.T(request.U());
+				writer.T(request.GetValue());
 				return "";
 			}
-			if (request.H("IncludeXMLDeclaration"))
+			if (request.Matches("IncludeXMLDeclaration"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + includeXmlDeclaration;
 				}
-				includeXmlDeclaration = request.T();
+				includeXmlDeclaration = request.GetBool();
 				return "";
 			}
-			if (request.H("Indent"))
+			if (request.Matches("Indent"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + writer.C();
 				}
-				writer.b(request.U());
+				writer.b(request.GetValue());
 				return "";
 			}
-			if (request.H("ExtraSpaceChars"))
+			if (request.Matches("ExtraSpaceChars"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.ig();
 				}
-				parser.jB(request.U());
+				parser.jB(request.GetValue());
 				return "";
 			}
-			if (request.H("ExtraNameChars"))
+			if (request.Matches("ExtraNameChars"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.im();
 				}
-				parser.ja(request.U());
+				parser.ja(request.GetValue());
 				return "";
 			}
-			if (request.H("Offset"))
+			if (request.Matches("Offset"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.iW();
 				}
 				// Offset only answers a query; a set is accepted and ignored.
 				return "";
 			}
-			if (request.H("IncludeElementPrefix"))
+			if (request.Matches("IncludeElementPrefix"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.p();
 				}
-				parser.K(request.T());
+				parser.K(request.GetBool());
 				return "";
 			}
-			if (request.H("DisableEvalEntityEvent"))
+			if (request.Matches("DisableEvalEntityEvent"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.K();
 				}
-				parser.a(request.T());
+				parser.a(request.GetBool());
 				return "";
 			}
-			if (request.H("FireAttributeEvent"))
+			if (request.Matches("FireAttributeEvent"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.e();
 				}
-				parser.p(request.T());
+				parser.p(request.GetBool());
 				return "";
 			}
-			if (request.H("StringProcessingOptions"))
+			if (request.Matches("StringProcessingOptions"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					return "" + parser.H();
 				}
-				parser.T(request.J());
+				parser.T(request.GetInt());
 				return "";
 			}
 			// RawText is handled only in the read mode.
-			if (request.H("RawText") && request.a())
+			if (request.Matches("RawText") && request.IsQuery())
 			{
 				return parser.F();
 			}

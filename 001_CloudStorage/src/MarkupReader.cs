@@ -160,85 +160,85 @@ internal sealed class MarkupReader : StringUtil {
   protected internal override string GetProperty(ConfigLine setting) {
     // Each branch either returns the setting's current value or applies the given value, depending
     // on setting.p(). Setters fall through to return "".
-    if (setting.l("IgnoreBadAttributePrefixes")) {
-      if (setting.p()) {
+    if (setting.Is("IgnoreBadAttributePrefixes")) {
+      if (setting.IsGet()) {
         return GetIgnoreBadAttributePrefixes().ToString() ?? "";
       } else {
-        this.SetIgnoreBadAttributePrefixes(setting.g());
+        this.SetIgnoreBadAttributePrefixes(setting.BoolValue());
       }
-    } else if (setting.l("IgnoreBadElementPrefixes")) {
-      if (setting.p()) {
+    } else if (setting.Is("IgnoreBadElementPrefixes")) {
+      if (setting.IsGet()) {
         return this.GetIgnoreBadElementPrefixes().ToString() ?? "";
       } else {
-        this.SetIgnoreBadElementPrefixes(setting.g());
+        this.SetIgnoreBadElementPrefixes(setting.BoolValue());
       }
-    } else if (setting.l("CacheContent")) {
-      if (setting.p()) {
+    } else if (setting.Is("CacheContent")) {
+      if (setting.IsGet()) {
         return this.GetCacheContent().ToString() ?? "";
       } else {
-        this.SetCacheContent(setting.g());
+        this.SetCacheContent(setting.BoolValue());
       }
-    } else if (setting.l("DisableEvalEntityEvent")) {
-      if (setting.p()) {
+    } else if (setting.Is("DisableEvalEntityEvent")) {
+      if (setting.IsGet()) {
         return GetDisableEntityEvent().ToString() ?? "";
       } else {
-        this.SetDisableEntityEvent(setting.g());
+        this.SetDisableEntityEvent(setting.BoolValue());
       }
-    } else if (setting.l("HTMLComments")) {
-      if (setting.p()) {
+    } else if (setting.Is("HTMLComments")) {
+      if (setting.IsGet()) {
         return htmlComments.ToString() ?? "";
       } else {
-        htmlComments = setting.g();
+        htmlComments = setting.BoolValue();
       }
-    } else if (setting.l("ResolveXPathOnSet")) {
-      if (setting.p()) {
+    } else if (setting.Is("ResolveXPathOnSet")) {
+      if (setting.IsGet()) {
         return resolveXPathOnSet.ToString() ?? "";
       } else {
-        resolveXPathOnSet = setting.g();
+        resolveXPathOnSet = setting.BoolValue();
       }
-    } else if (setting.l("CustomNamespace")) {
-      if (setting.p()) {
+    } else if (setting.Is("CustomNamespace")) {
+      if (setting.IsGet()) {
         return "";
       } else {
-        this.AddNamespace(setting.e());
+        this.AddNamespace(setting.GetValue());
       }
-    } else if (setting.l("PreserveWhitespace")) {
-      if (setting.p()) {
+    } else if (setting.Is("PreserveWhitespace")) {
+      if (setting.IsGet()) {
         return preserveWhitespace.ToString() ?? "";
       } else {
-        preserveWhitespace = setting.g();
+        preserveWhitespace = setting.BoolValue();
       }
-    } else if (setting.l("ErrorOnEmptyAttr")) {
-      if (setting.p()) {
+    } else if (setting.Is("ErrorOnEmptyAttr")) {
+      if (setting.IsGet()) {
         return errorOnEmptyAttr.ToString() ?? "";
       } else {
-        errorOnEmptyAttr = setting.g();
+        errorOnEmptyAttr = setting.BoolValue();
       }
-    } else if (setting.l("HasXPath") && !setting.p()) {
-      return this.HasXPathMatch(setting.e()).ToString() ?? "";
-    } else if (setting.l("CheckPendingException")) {
-      if (setting.p()) {
+    } else if (setting.Is("HasXPath") && !setting.IsGet()) {
+      return this.HasXPathMatch(setting.GetValue()).ToString() ?? "";
+    } else if (setting.Is("CheckPendingException")) {
+      if (setting.IsGet()) {
         return checkPendingException.ToString() ?? "";
       } else {
-        checkPendingException = setting.g();
+        checkPendingException = setting.BoolValue();
       }
-    } else if (setting.l("AllowLeadingDigit")) {
-      if (setting.p()) {
+    } else if (setting.Is("AllowLeadingDigit")) {
+      if (setting.IsGet()) {
         return GetAllowLeadingDigit().ToString() ?? "";
       } else {
-        this.SetAllowLeadingDigit(setting.g());
+        this.SetAllowLeadingDigit(setting.BoolValue());
       }
-    } else if (setting.l("XContents") && setting.p()) {
+    } else if (setting.Is("XContents") && setting.IsGet()) {
       return GetXContents();
-    } else if (setting.l("RawText") && setting.p()) {
+    } else if (setting.Is("RawText") && setting.IsGet()) {
       return this.GetPendingText();
-    } else if (setting.l("StringProcessingOptions")) {
-      if (setting.p()) {
+    } else if (setting.Is("StringProcessingOptions")) {
+      if (setting.IsGet()) {
         return this.GetStringProcessingMode().ToString() ?? "";
       } else {
-        this.SetStringProcessingMode(setting.W());
+        this.SetStringProcessingMode(setting.IntValue());
       }
-    } else if (setting.l("CurrentElementOffset") && setting.p()) {
+    } else if (setting.Is("CurrentElementOffset") && setting.IsGet()) {
       // With caching off the buffer is compacted, so elementStart is relative to the kept tail.
       // Adding bufferOffset gives the absolute offset, e.g. 40 chars removed and elementStart 5
       // report 45.
@@ -247,23 +247,23 @@ internal sealed class MarkupReader : StringUtil {
       } else {
         return elementStart.ToString() ?? "";
       }
-    } else if (setting.l("ValidateLessThanSign")) {
-      if (setting.p()) {
+    } else if (setting.Is("ValidateLessThanSign")) {
+      if (setting.IsGet()) {
         return validateLessThanSign.ToString() ?? "";
       } else {
-        validateLessThanSign = setting.g();
+        validateLessThanSign = setting.BoolValue();
       }
-    } else if (setting.l("AllowReservedCharacters")) {
-      if (setting.p()) {
+    } else if (setting.Is("AllowReservedCharacters")) {
+      if (setting.IsGet()) {
         return this.allowReservedCharacters?"True":"False";
       } else {
-        this.allowReservedCharacters = setting.g();
+        this.allowReservedCharacters = setting.BoolValue();
       }
-    } else if (setting.l("TreatEntityAsText")) {
-      if (setting.p()) {
+    } else if (setting.Is("TreatEntityAsText")) {
+      if (setting.IsGet()) {
         return this.GetTreatEntityAsText().ToString() ?? "";
       } else {
-        this.SetTreatEntityAsText(setting.g());
+        this.SetTreatEntityAsText(setting.BoolValue());
       }
     } else {
       return base.GetProperty(setting);

@@ -106,30 +106,30 @@ namespace CloudStorage {
 		public bool IsUnknownProperty(ConfigLine setting) {
 			// True when the setting is one of the listed OAuth names, in spite of the method name;
 			// ProcessSetting handles those same names.
-			if (!(!setting.l("OAuthAccessTokenExpiration")
-				&& !setting.l("OAuthAuthorizationTokenType")
-				&& !setting.l("OAuthAutomaticRefresh")
-				&& !setting.l("OAuthBrowserResponseTimeout")
-				&& !setting.l("OAuthIncludeEmptyRedirectURI")
-				&& !setting.l("OAuthJWTPayload")
-				&& !setting.l("OAuthJWTXPath")
-				&& !setting.l("OAuthJWTXText")
-				&& !setting.l("OAuthParamCount")
-				&& !setting.l("OAuthParamName")
-				&& !setting.l("OAuthParamValue")
-				&& !setting.l("OAuthPasswordGrantUsername")
-				&& !setting.l("OAuthPKCEChallengeEncoding")
-				&& !setting.l("OAuthReUseWebServer")
-				&& !setting.l("OAuthUsePKCE")
-				&& !setting.l("OAuthWebServerFailedResponse")
-				&& !setting.l("OAuthWebServerHost")
-				&& !setting.l("OAuthWebServerPort")
-				&& !setting.l("OAuthWebServerResponse")
-				&& !setting.l("OAuthWebServerCertStore")
-				&& !setting.l("OAuthWebServerCertStorePassword")
-				&& !setting.l("OAuthWebServerCertStoreType")
-				&& !setting.l("OAuthWebServerCertSubject")
-				&& !setting.l("OAuthWebServerSSLEnabled")) || setting.l("OAuthWebServerActive")) {
+			if (!(!setting.Is("OAuthAccessTokenExpiration")
+				&& !setting.Is("OAuthAuthorizationTokenType")
+				&& !setting.Is("OAuthAutomaticRefresh")
+				&& !setting.Is("OAuthBrowserResponseTimeout")
+				&& !setting.Is("OAuthIncludeEmptyRedirectURI")
+				&& !setting.Is("OAuthJWTPayload")
+				&& !setting.Is("OAuthJWTXPath")
+				&& !setting.Is("OAuthJWTXText")
+				&& !setting.Is("OAuthParamCount")
+				&& !setting.Is("OAuthParamName")
+				&& !setting.Is("OAuthParamValue")
+				&& !setting.Is("OAuthPasswordGrantUsername")
+				&& !setting.Is("OAuthPKCEChallengeEncoding")
+				&& !setting.Is("OAuthReUseWebServer")
+				&& !setting.Is("OAuthUsePKCE")
+				&& !setting.Is("OAuthWebServerFailedResponse")
+				&& !setting.Is("OAuthWebServerHost")
+				&& !setting.Is("OAuthWebServerPort")
+				&& !setting.Is("OAuthWebServerResponse")
+				&& !setting.Is("OAuthWebServerCertStore")
+				&& !setting.Is("OAuthWebServerCertStorePassword")
+				&& !setting.Is("OAuthWebServerCertStoreType")
+				&& !setting.Is("OAuthWebServerCertSubject")
+				&& !setting.Is("OAuthWebServerSSLEnabled")) || setting.Is("OAuthWebServerActive")) {
 				return true;
 			}
 			return false;
@@ -138,94 +138,94 @@ namespace CloudStorage {
 		public string ProcessSetting(ConfigLine setting) {
 			// The expiration can only be read. Writing it is not matched here and falls through to
 			// return "".
-			if (setting.l("OAuthAccessTokenExpiration") && setting.p()) {
+			if (setting.Is("OAuthAccessTokenExpiration") && setting.IsGet()) {
 				return e().ToString() ?? "";
 			}
-			else if (setting.l("OAuthAuthorizationTokenType")) {
-				if (setting.p()) return this.Z();
-				this.Z(setting.e());
-			} else if (setting.l("OAuthAutomaticRefresh")) {
-				if (setting.p()) return automaticRefresh ? "True" : "False" ;
-				automaticRefresh = setting.g();
-			} else if (setting.l("OAuthBrowserResponseTimeout")) {
-				if (setting.p()) return ey().ToString() ?? "";
-				this.mX(setting.W());
-			} else if (setting.l("OAuthIncludeEmptyRedirectURI")) {
-				if (setting.p()) return eS() ? "True" : "False";
-				this.mH(setting.g());
-			} else if (setting.l("OAuthJWTPayload")) {
-				if (setting.p()) return ek();
-			} else if (setting.l("OAuthJWTXPath")) {
-				if (setting.p()) return eb();
-				this.mS(setting.e());
-			} else if (setting.l("OAuthJWTXText")) { 
-				if (setting.p()) return en();
-			} else if (setting.l("OAuthParamCount")) {
-				if (setting.p()) return n().Count.ToString() ?? "";
-				int count = setting.W();
+			else if (setting.Is("OAuthAuthorizationTokenType")) {
+				if (setting.IsGet()) return this.Z();
+				this.Z(setting.GetValue());
+			} else if (setting.Is("OAuthAutomaticRefresh")) {
+				if (setting.IsGet()) return automaticRefresh ? "True" : "False" ;
+				automaticRefresh = setting.BoolValue();
+			} else if (setting.Is("OAuthBrowserResponseTimeout")) {
+				if (setting.IsGet()) return ey().ToString() ?? "";
+				this.mX(setting.IntValue());
+			} else if (setting.Is("OAuthIncludeEmptyRedirectURI")) {
+				if (setting.IsGet()) return eS() ? "True" : "False";
+				this.mH(setting.BoolValue());
+			} else if (setting.Is("OAuthJWTPayload")) {
+				if (setting.IsGet()) return ek();
+			} else if (setting.Is("OAuthJWTXPath")) {
+				if (setting.IsGet()) return eb();
+				this.mS(setting.GetValue());
+			} else if (setting.Is("OAuthJWTXText")) { 
+				if (setting.IsGet()) return en();
+			} else if (setting.Is("OAuthParamCount")) {
+				if (setting.IsGet()) return n().Count.ToString() ?? "";
+				int count = setting.IntValue();
 				// The list only grows. A smaller count, or zero, leaves the existing entries in
 				// place.
 				while (count > 0 && n().Count < count) {
 					n().Add(new HeaderField());
 				}
-			} else if (setting.l("OAuthParamName")) {
-				int index = setting.v();
+			} else if (setting.Is("OAuthParamName")) {
+				int index = setting.getIndex();
 				// A negative index passes this check and reaches the list indexer.
 				if (!(index < n().Count)) return "";
-				if (setting.p()) return ((HeaderField) n()[index]).GetName();
-				((HeaderField) n()[index]).SetName(setting.e());
-			} else if (setting.l("OAuthParamValue")) {
-				int index = setting.v();
+				if (setting.IsGet()) return ((HeaderField) n()[index]).GetName();
+				((HeaderField) n()[index]).SetName(setting.GetValue());
+			} else if (setting.Is("OAuthParamValue")) {
+				int index = setting.getIndex();
 				if (!(index < n().Count)) return "";
-				if (setting.p()) return ((HeaderField) n()[index]).GetValue();
-				((HeaderField) n()[index]).SetValue(setting.e());
-			} else if (setting.l("OAuthPasswordGrantUsername")) {
-				if (setting.p()) return et();
-				this.mR(setting.e());
-			} else if (setting.l("OAuthPKCEChallengeEncoding")) {
-				if (setting.p()) return eX().ToString() ?? "";
-				this.mW(setting.W());
-			} else if (setting.l("OAuthReUseWebServer")) {
-				if (setting.p()) return ef() ? "True" : "False";
-				this.mE(setting.g());
-			} else if (setting.l("OAuthUsePKCE")) {
-				if (setting.p()) return eh() ? "True" : "False";
-				this.mA(setting.g());
-			} else if (setting.l("OAuthWebServerFailedResponse")) {
-				if (setting.p()) return eG();
-				this.mv(setting.e());
-			} else if (setting.l("OAuthWebServerHost")) {
-				if (setting.p()) return eO();
-				this.mN(setting.e());
-			} else if (setting.l("OAuthWebServerPort")) {
-				if (setting.p()) return ed().ToString() ?? "";
-				this.mO(setting.W());
-			} else if (setting.l("OAuthWebServerResponse")) {
-				if (setting.p()) return eI();
-				this.my(setting.e());
-			} else if (setting.l("OAuthWebServerCertStore")) {
+				if (setting.IsGet()) return ((HeaderField) n()[index]).GetValue();
+				((HeaderField) n()[index]).SetValue(setting.GetValue());
+			} else if (setting.Is("OAuthPasswordGrantUsername")) {
+				if (setting.IsGet()) return et();
+				this.mR(setting.GetValue());
+			} else if (setting.Is("OAuthPKCEChallengeEncoding")) {
+				if (setting.IsGet()) return eX().ToString() ?? "";
+				this.mW(setting.IntValue());
+			} else if (setting.Is("OAuthReUseWebServer")) {
+				if (setting.IsGet()) return ef() ? "True" : "False";
+				this.mE(setting.BoolValue());
+			} else if (setting.Is("OAuthUsePKCE")) {
+				if (setting.IsGet()) return eh() ? "True" : "False";
+				this.mA(setting.BoolValue());
+			} else if (setting.Is("OAuthWebServerFailedResponse")) {
+				if (setting.IsGet()) return eG();
+				this.mv(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerHost")) {
+				if (setting.IsGet()) return eO();
+				this.mN(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerPort")) {
+				if (setting.IsGet()) return ed().ToString() ?? "";
+				this.mO(setting.IntValue());
+			} else if (setting.Is("OAuthWebServerResponse")) {
+				if (setting.IsGet()) return eI();
+				this.my(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerCertStore")) {
 				// The certificate is built only when the subject is set, so the store, password
 				// and type must be set before the subject.
-				if (setting.p()) return ByteArrayHelper.pV(certStore);
-				certStore = ByteArrayHelper.pY(setting.e());
-			} else if (setting.l("OAuthWebServerCertStorePassword")) {
-				if (setting.p()) return certStorePassword;
-				certStorePassword = setting.e();
-			} else if (setting.l("OAuthWebServerCertStoreType")) {
-				if (setting.p()) return certStoreType.ToString() ?? "";
-				certStoreType = setting.W();
-			} else if (setting.l("OAuthWebServerCertSubject")) {
-				if (setting.p()) return certSubject;
-				certSubject = setting.e();
+				if (setting.IsGet()) return ByteArrayHelper.pV(certStore);
+				certStore = ByteArrayHelper.pY(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerCertStorePassword")) {
+				if (setting.IsGet()) return certStorePassword;
+				certStorePassword = setting.GetValue();
+			} else if (setting.Is("OAuthWebServerCertStoreType")) {
+				if (setting.IsGet()) return certStoreType.ToString() ?? "";
+				certStoreType = setting.IntValue();
+			} else if (setting.Is("OAuthWebServerCertSubject")) {
+				if (setting.IsGet()) return certSubject;
+				certSubject = setting.GetValue();
 				this.mk(new Certificate2(certStoreType, certStore, certStorePassword, certSubject));
-			} else if (setting.l("OAuthWebServerSSLEnabled")) {
-				if (setting.p()) return eQ() ? "True" : "False";
-				this.mf(setting.g());
-			} else if (setting.l("OAuthWebServerActive")) {
-				if (setting.p()) return er() ? "True" : "False";
+			} else if (setting.Is("OAuthWebServerSSLEnabled")) {
+				if (setting.IsGet()) return eQ() ? "True" : "False";
+				this.mf(setting.BoolValue());
+			} else if (setting.Is("OAuthWebServerActive")) {
+				if (setting.IsGet()) return er() ? "True" : "False";
 				// Setting the value to true calls QX and setting it to false calls Qf; reading it
 				// returns er().
-				if (setting.g()) {
+				if (setting.BoolValue()) {
 					QX();
 				}
 				else {

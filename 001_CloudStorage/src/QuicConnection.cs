@@ -200,79 +200,79 @@ namespace CloudStorage
 
 		protected internal override async Task<string> GetOptionAsync(CommandRequest request)
 		{
-			if (request.H("ConnectionTimeout"))
+			if (request.Matches("ConnectionTimeout"))
 			{
-				if (request.a()) return connectionTimeoutSeconds.ToString();
-				connectionTimeoutSeconds = request.J();
+				if (request.IsQuery()) return connectionTimeoutSeconds.ToString();
+				connectionTimeoutSeconds = request.GetInt();
 				return "";
 			}
-			if (request.H("IdleTimeout"))
+			if (request.Matches("IdleTimeout"))
 			{
-				if (request.a()) return localParams.H.ToString();
-				localParams.H = request.J();
+				if (request.IsQuery()) return localParams.H.ToString();
+				localParams.H = request.GetInt();
 				return "";
 			}
-			if (request.H("KeepAlive"))
+			if (request.Matches("KeepAlive"))
 			{
-				if (request.a()) return keepAlive ? "True" : "False";
-				keepAlive = request.T();
+				if (request.IsQuery()) return keepAlive ? "True" : "False";
+				keepAlive = request.GetBool();
 				return "";
 			}
-			if (request.H("LogCongestionControl"))
+			if (request.Matches("LogCongestionControl"))
 			{
-				if (request.a()) return LogCongestion ? "True" : "False";
-				LogCongestion = request.T();
+				if (request.IsQuery()) return LogCongestion ? "True" : "False";
+				LogCongestion = request.GetBool();
 				return "";
 			}
-			if (request.H("LogFlowControl"))
+			if (request.Matches("LogFlowControl"))
 			{
-				if (request.a()) return logFlowControl ? "True" : "False";
-				logFlowControl = request.T();
+				if (request.IsQuery()) return logFlowControl ? "True" : "False";
+				logFlowControl = request.GetBool();
 				return "";
 			}
-			if (request.H("LogRTT"))
+			if (request.Matches("LogRTT"))
 			{
-				if (request.a()) return logRtt ? "True" : "False";
-				logRtt = request.T();
+				if (request.IsQuery()) return logRtt ? "True" : "False";
+				logRtt = request.GetBool();
 				return "";
 			}
-			if (request.H("LogLossDetection"))
+			if (request.Matches("LogLossDetection"))
 			{
-				if (request.a()) return logLossDetection ? "True" : "False";
-				logLossDetection = request.T();
+				if (request.IsQuery()) return logLossDetection ? "True" : "False";
+				logLossDetection = request.GetBool();
 				return "";
 			}
-			if (request.H("LogReceivedPackets"))
+			if (request.Matches("LogReceivedPackets"))
 			{
-				if (request.a()) return logReceivedPackets ? "True" : "False";
-				logReceivedPackets = request.T();
+				if (request.IsQuery()) return logReceivedPackets ? "True" : "False";
+				logReceivedPackets = request.GetBool();
 				return "";
 			}
-			if (request.H("UseBidirectionalStream"))
+			if (request.Matches("UseBidirectionalStream"))
 			{
-				if (request.a()) return useBidirectionalStreams ? "True" : "False";
-				useBidirectionalStreams = request.T();
+				if (request.IsQuery()) return useBidirectionalStreams ? "True" : "False";
+				useBidirectionalStreams = request.GetBool();
 				return "";
 			}
-			if (request.H("MaxCloseDelay"))
+			if (request.Matches("MaxCloseDelay"))
 			{
-				if (request.a()) return maxCloseDelaySeconds.ToString();
-				maxCloseDelaySeconds = request.J();
+				if (request.IsQuery()) return maxCloseDelaySeconds.ToString();
+				maxCloseDelaySeconds = request.GetInt();
 				return "";
 			}
-			if (request.a() && (request.H("SSLNegotiatedVersion") || request.H("SSLNegotiatedCipher") ||
-				request.H("SSLNegotiatedCipherEncAlg") || request.H("SSLNegotiatedCipherSuite") ||
-				request.H("SSLNegotiatedKeySize") || request.H("SSLNegotiatedKeyExchange") ||
-				request.H("SSLNegotiatedKeyExchangeSize")))
+			if (request.IsQuery() && (request.Matches("SSLNegotiatedVersion") || request.Matches("SSLNegotiatedCipher") ||
+				request.Matches("SSLNegotiatedCipherEncAlg") || request.Matches("SSLNegotiatedCipherSuite") ||
+				request.Matches("SSLNegotiatedKeySize") || request.Matches("SSLNegotiatedKeyExchange") ||
+				request.Matches("SSLNegotiatedKeyExchangeSize")))
 			{
 				var info = tls != null ? tls.e() : null;
 				if (info == null) return "";
-				if (request.H("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
+				if (request.Matches("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
 				{
 					return (string)CollectionUtil.D(info, "SSLNegotiatedCipher");
 				}
-				if (!info.ContainsKey(request.n())) return "";
-				return (string)CollectionUtil.D(info, request.n());
+				if (!info.ContainsKey(request.GetName())) return "";
+				return (string)CollectionUtil.D(info, request.GetName());
 			}
 			return await base.ExecuteCommandAsync(request);
 		}

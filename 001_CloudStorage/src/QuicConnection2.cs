@@ -236,87 +236,87 @@ namespace CloudStorage
         }
         protected internal override string GetOrSetOption(ConfigLine setting)
         {
-            if (setting.l("ConnectionTimeout"))
+            if (setting.Is("ConnectionTimeout"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return connectionTimeoutSeconds.ToString() ?? "";
-                connectionTimeoutSeconds = setting.W();
+                connectionTimeoutSeconds = setting.IntValue();
             }
-            else if (setting.l("IdleTimeout"))
+            else if (setting.Is("IdleTimeout"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return localParams.H.ToString() ?? "";
-                localParams.H = setting.W();
+                localParams.H = setting.IntValue();
             }
-            else if (setting.l("KeepAlive"))
+            else if (setting.Is("KeepAlive"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return keepAlive ? "True" : "False";
-                keepAlive = setting.g();
+                keepAlive = setting.BoolValue();
             }
-            else if (setting.l("LogCongestionControl"))
+            else if (setting.Is("LogCongestionControl"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return logCongestionControl ? "True" : "False";
-                logCongestionControl = setting.g();
+                logCongestionControl = setting.BoolValue();
             }
-            else if (setting.l("LogFlowControl"))
+            else if (setting.Is("LogFlowControl"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return this.logFlowControl ? "True" : "False";
-                this.logFlowControl = setting.g();
+                this.logFlowControl = setting.BoolValue();
             }
-            else if (setting.l("LogRTT"))
+            else if (setting.Is("LogRTT"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return logRtt ? "True" : "False";
-                logRtt = setting.g();
+                logRtt = setting.BoolValue();
             }
-            else if (setting.l("LogLossDetection"))
+            else if (setting.Is("LogLossDetection"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return logLossDetection ? "True" : "False";
-                logLossDetection = setting.g();
+                logLossDetection = setting.BoolValue();
             }
-            else if (setting.l("LogReceivedPackets"))
+            else if (setting.Is("LogReceivedPackets"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return logReceivedPackets ? "True" : "False";
-                logReceivedPackets = setting.g();
+                logReceivedPackets = setting.BoolValue();
             }
-            else if (setting.l("UseBidirectionalStream"))
+            else if (setting.Is("UseBidirectionalStream"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return useBidirectionalStream ? "True" : "False";
-                useBidirectionalStream = setting.g();
+                useBidirectionalStream = setting.BoolValue();
             }
-            else if (setting.l("MaxCloseDelay"))
+            else if (setting.Is("MaxCloseDelay"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                     return maxCloseDelaySeconds.ToString() ?? "";
-                maxCloseDelaySeconds = setting.W();
+                maxCloseDelaySeconds = setting.IntValue();
             }
             else
             {
                 // The negotiated TLS values are read from the session info. The cipher
                 // encryption-algorithm query returns the negotiated cipher entry when one is
                 // present.
-                if (setting.p() &&
-                    (!(!setting.l("SSLNegotiatedVersion") && !setting.l("SSLNegotiatedCipher") &&
-                       !setting.l("SSLNegotiatedCipherEncAlg") && !setting.l("SSLNegotiatedCipherSuite") &&
-                       !setting.l("SSLNegotiatedKeySize") && !setting.l("SSLNegotiatedKeyExchange")) ||
-                     setting.l("SSLNegotiatedKeyExchangeSize")))
+                if (setting.IsGet() &&
+                    (!(!setting.Is("SSLNegotiatedVersion") && !setting.Is("SSLNegotiatedCipher") &&
+                       !setting.Is("SSLNegotiatedCipherEncAlg") && !setting.Is("SSLNegotiatedCipherSuite") &&
+                       !setting.Is("SSLNegotiatedKeySize") && !setting.Is("SSLNegotiatedKeyExchange")) ||
+                     setting.Is("SSLNegotiatedKeyExchangeSize")))
                 {
                     System.Collections.Hashtable sessionInfo = null;
                     if (this.tls != null)
                         sessionInfo = this.tls.e();
                     if (sessionInfo == null)
                         return "";
-                    if (setting.l("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
+                    if (setting.Is("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
                         return (string)ObjectHelper.n(sessionInfo, "SSLNegotiatedCipher");
-                    if (!sessionInfo.ContainsKey(setting.K()))
+                    if (!sessionInfo.ContainsKey(setting.GetName()))
                         return "";
-                    return (string)ObjectHelper.n(sessionInfo, setting.K());
+                    return (string)ObjectHelper.n(sessionInfo, setting.GetName());
                 }
 
                 return base.GetOrSetOption(setting);

@@ -359,177 +359,177 @@ namespace CloudStorage {
             // AccountMaxFileSize, UploadExpDate and the Resource* names match only when query.a()
             // is true. A write to them is not rejected here; it falls through to tokenManager or
             // the base class.
-            if(this.query.H("AccountMaxFileSize") && this.query.a()) {
+            if(this.query.Matches("AccountMaxFileSize") && this.query.IsQuery()) {
               result = this.session.pageMetadata.S().ToString() ?? "";
-            } else if(this.query.H("ClientCreatedTime")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("ClientCreatedTime")) {
+              if(this.query.IsQuery()) {
                 result = this.session.clientCreatedTime.GetText();
               } else {
-                this.session.clientCreatedTime.Set(this.query.U());
+                this.session.clientCreatedTime.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("ClientModifiedTime")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("ClientModifiedTime")) {
+              if(this.query.IsQuery()) {
                 result = this.session.clientModifiedTime.GetText();
               } else {
-                this.session.clientModifiedTime.Set(this.query.U());
+                this.session.clientModifiedTime.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("CreateLinkAccess")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("CreateLinkAccess")) {
+              if(this.query.IsQuery()) {
                 result = this.session.GetCreateLinkAccess().ToString() ?? "";
               } else {
-                this.session.SetCreateLinkAccess(this.query.J());
+                this.session.SetCreateLinkAccess(this.query.GetInt());
                 result = "";
               }
-            } else if(this.query.H("CreateLinkAllowDownloads")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("CreateLinkAllowDownloads")) {
+              if(this.query.IsQuery()) {
                 result = this.session.createLinkAllowDownloads ? "True" : "False";
               } else {
-                this.session.createLinkAllowDownloads = this.query.T();
+                this.session.createLinkAllowDownloads = this.query.GetBool();
                 result = "";
               }
-            } else if(this.query.H("CreateLinkExpiration")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("CreateLinkExpiration")) {
+              if(this.query.IsQuery()) {
                 result = this.session.createLinkExpiration.GetText();
               } else {
-                this.session.createLinkExpiration.Set(this.query.U());
+                this.session.createLinkExpiration.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("CreateLinkPassword")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("CreateLinkPassword")) {
+              if(this.query.IsQuery()) {
                 result = this.session.createLinkPassword.GetText();
               } else {
-                this.session.createLinkPassword.Set(this.query.U());
+                this.session.createLinkPassword.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("DefaultAccountFields")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("DefaultAccountFields")) {
+              if(this.query.IsQuery()) {
                 result = this.session.defaultAccountFields.GetText();
               } else {
-                this.session.defaultAccountFields.Set(this.query.U());
+                this.session.defaultAccountFields.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("DefaultResourceFields")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("DefaultResourceFields")) {
+              if(this.query.IsQuery()) {
                 result = this.session.defaultResourceFields.GetText();
               } else {
-                this.session.defaultResourceFields.Set(this.query.U());
+                this.session.defaultResourceFields.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("HashSimpleUploads")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("HashSimpleUploads")) {
+              if(this.query.IsQuery()) {
                 result = this.session.hashSimpleUploads ? "True" : "False";
               } else {
-                this.session.hashSimpleUploads = this.query.T();
+                this.session.hashSimpleUploads = this.query.GetBool();
                 result = "";
               }
-            } else if(this.query.H("MaxResults")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("MaxResults")) {
+              if(this.query.IsQuery()) {
                 result = this.session.GetMaxResults().ToString() ?? "";
               } else {
-                this.session.SetMaxResults(this.query.J());
+                this.session.SetMaxResults(this.query.GetInt());
                 result = "";
               }
-            } else if(this.query.H("MaxSearchResults")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("MaxSearchResults")) {
+              if(this.query.IsQuery()) {
                 result = this.session.GetMaxSearchResults().ToString() ?? "";
               } else {
-                this.session.SetMaxSearchResults(this.query.J());
+                this.session.SetMaxSearchResults(this.query.GetInt());
                 result = "";
               }
-            } else if(this.query.H("MetadataUpdateOrder")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("MetadataUpdateOrder")) {
+              if(this.query.IsQuery()) {
                 result = this.session.metadataUpdateOrder.GetText();
               } else {
-                this.session.metadataUpdateOrder.Set(this.query.U());
+                this.session.metadataUpdateOrder.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("ResourceClientCreatedTime") && this.query.a()) {
+            } else if(this.query.Matches("ResourceClientCreatedTime") && this.query.IsQuery()) {
               // The index must lie in 0..webhookList.Count-1, or ApiException 605 is thrown. For
               // example, with 3 entries, index 3 fails.
-              this.createdIndex = this.query.H();
+              this.createdIndex = this.query.GetIndex();
               if(this.createdIndex < 0 || this.createdIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.createdIndex]).n();
-            } else if(this.query.H("ResourceClientModifiedTime") && this.query.a()) {
-              this.modifiedIndex = this.query.H();
+            } else if(this.query.Matches("ResourceClientModifiedTime") && this.query.IsQuery()) {
+              this.modifiedIndex = this.query.GetIndex();
               if(this.modifiedIndex < 0 || this.modifiedIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.modifiedIndex]).H();
-            } else if(this.query.H("ResourceExpirationTime") && this.query.a()) {
-              this.expirationIndex = this.query.H();
+            } else if(this.query.Matches("ResourceExpirationTime") && this.query.IsQuery()) {
+              this.expirationIndex = this.query.GetIndex();
               if(this.expirationIndex < 0 || this.expirationIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.expirationIndex]).a();
-            } else if(this.query.H("ResourcePurgeTime") && this.query.a()) {
-              this.purgeIndex = this.query.H();
+            } else if(this.query.Matches("ResourcePurgeTime") && this.query.IsQuery()) {
+              this.purgeIndex = this.query.GetIndex();
               if(this.purgeIndex < 0 || this.purgeIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.purgeIndex]).bH();
-            } else if(this.query.H("ResourceSharedLinkCanDownload") && this.query.a()) {
-              this.canDownloadIndex = this.query.H();
+            } else if(this.query.Matches("ResourceSharedLinkCanDownload") && this.query.IsQuery()) {
+              this.canDownloadIndex = this.query.GetIndex();
               if(this.canDownloadIndex < 0 || this.canDownloadIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = (((FileRequestOptions)this.session.webhookList[this.canDownloadIndex]).bf() ? "True" : "False");
-            } else if(this.query.H("ResourceSharedLinkDownloadURL") && this.query.a()) {
-              this.downloadUrlIndex = this.query.H();
+            } else if(this.query.Matches("ResourceSharedLinkDownloadURL") && this.query.IsQuery()) {
+              this.downloadUrlIndex = this.query.GetIndex();
               if(this.downloadUrlIndex < 0 || this.downloadUrlIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.downloadUrlIndex]).bj();
-            } else if(this.query.H("ResourceSharedLinkExpiration") && this.query.a()) {
-              this.sharedLinkIndex = this.query.H();
+            } else if(this.query.Matches("ResourceSharedLinkExpiration") && this.query.IsQuery()) {
+              this.sharedLinkIndex = this.query.GetIndex();
               if(this.sharedLinkIndex < 0 || this.sharedLinkIndex >= this.session.webhookList.Count) {
                 throw new ApiException(605, "Invalid index.");
               }
               result = ((FileRequestOptions)this.session.webhookList[this.sharedLinkIndex]).bm();
-            } else if(this.query.H("RetryAfter")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("RetryAfter")) {
+              if(this.query.IsQuery()) {
                 result = this.session.retryAfter.GetText();
               } else {
-                this.session.retryAfter.Set(this.query.U());
+                this.session.retryAfter.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("ThumbnailFormat")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("ThumbnailFormat")) {
+              if(this.query.IsQuery()) {
                 result = this.session.GetThumbnailFormat().ToString() ?? "";
               } else {
-                this.session.SetThumbnailFormat(this.query.J());
+                this.session.SetThumbnailFormat(this.query.GetInt());
                 result = "";
               }
-            } else if(this.query.H("ThumbnailSize")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("ThumbnailSize")) {
+              if(this.query.IsQuery()) {
                 result = this.session.GetThumbnailSize().ToString() ?? "";
               } else {
-                this.session.SetThumbnailSize(this.query.J());
+                this.session.SetThumbnailSize(this.query.GetInt());
                 result = "";
               }
-            } else if(this.query.H("UploadExpDate") && this.query.a()) {
+            } else if(this.query.Matches("UploadExpDate") && this.query.IsQuery()) {
               result = this.session.sessionExpiresAt.GetText();
-            } else if(this.query.H("UploadFragmentSize") || this.query.H("FragmentSize")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("UploadFragmentSize") || this.query.Matches("FragmentSize")) {
+              if(this.query.IsQuery()) {
                 result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
               } else {
                 result = "";
               }
-            } else if(this.query.H("UploadTempFile")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("UploadTempFile")) {
+              if(this.query.IsQuery()) {
                 result = this.session.pendingBuilder.GetText();
               } else {
-                this.session.pendingBuilder.Set(this.query.U());
+                this.session.pendingBuilder.Set(this.query.GetValue());
                 result = "";
               }
-            } else if(this.query.H("VersionId")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("VersionId")) {
+              if(this.query.IsQuery()) {
                 result = this.session.versionId.GetText();
               } else {
-                this.session.versionId.Set(this.query.U());
+                this.session.versionId.Set(this.query.GetValue());
                 result = "";
               }
             } else if(this.session.tokenManager != null && this.session.tokenManager.r(this.query)) {
@@ -543,8 +543,8 @@ namespace CloudStorage {
               }
               this.pluginValue = awaiter.GetResult();
               result = this.pluginValue;
-            } else if(this.query.H("LogLevel")) {
-              if(this.query.a()) {
+            } else if(this.query.Matches("LogLevel")) {
+              if(this.query.IsQuery()) {
                 awaiter = this.session.ResolvePropertyAsync(this.query).GetAwaiter();
                 if(!awaiter.IsCompleted) {
                   num = this.state = 1;

@@ -127,125 +127,125 @@ namespace CloudStorage
 
         protected internal override string VX(ConfigLine setting)
         {
-            if (setting.l("MaxFileSize"))
+            if (setting.Is("MaxFileSize"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetMaxFileSize().ToString() ?? "";
                 }
                 else
                 {
-                    SetMaxFileSize(setting.a());
+                    SetMaxFileSize(setting.LongValue());
                 }
             }
-            else if (setting.l("HMACKey"))
+            else if (setting.Is("HMACKey"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetHmacKey();
                 }
                 else
                 {
-                    SetHmacKey(setting.e());
+                    SetHmacKey(setting.GetValue());
                 }
             }
-            else if (setting.l("HMACAlgorithm"))
+            else if (setting.Is("HMACAlgorithm"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetHmacAlgorithm();
                 }
                 else
                 {
-                    SetHmacAlgorithm(setting.e());
+                    SetHmacAlgorithm(setting.GetValue());
                 }
             }
-            else if (setting.l("Base64LineLength"))
+            else if (setting.Is("Base64LineLength"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetLineLength().ToString() ?? "";
                 }
                 else
                 {
-                    SetLineLength(setting.W());
+                    SetLineLength(setting.IntValue());
                 }
             }
-            else if (setting.l("Base64LineBreak"))
+            else if (setting.Is("Base64LineBreak"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetBase64LineBreak().ToString() ?? "";
                 }
                 else
                 {
-                    SetBase64LineBreak(setting.g());
+                    SetBase64LineBreak(setting.BoolValue());
                 }
             }
-            else if (setting.l("UseModifiedUTF7"))
+            else if (setting.Is("UseModifiedUTF7"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetUseModifiedUtf7().ToString() ?? "";
                 }
                 else
                 {
-                    SetUseModifiedUtf7(setting.g());
+                    SetUseModifiedUtf7(setting.BoolValue());
                 }
             }
-            else if (setting.l("UseExtendedHexBase32"))
+            else if (setting.Is("UseExtendedHexBase32"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetExtendedHexBase32().ToString() ?? "";
                 }
                 else
                 {
-                    SetExtendedHexBase32(setting.g());
+                    SetExtendedHexBase32(setting.BoolValue());
                 }
             }
-            else if (setting.l("RequireBase64Chars"))
+            else if (setting.Is("RequireBase64Chars"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetRequireBase64Chars().ToString() ?? "";
                 }
                 else
                 {
-                    SetRequireBase64Chars(setting.g());
+                    SetRequireBase64Chars(setting.BoolValue());
                 }
             }
-            else if (setting.l("HandleProgress"))
+            else if (setting.Is("HandleProgress"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return reportProgress.ToString() ?? "";
                 }
                 else
                 {
-                    reportProgress = setting.g();
+                    reportProgress = setting.BoolValue();
                 }
             }
-            else if (setting.l("URLUnreservedChars"))
+            else if (setting.Is("URLUnreservedChars"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return GetUnreservedChars();
                 }
                 else
                 {
-                    SetUnreservedChars(setting.e());
+                    SetUnreservedChars(setting.GetValue());
                 }
             }
-            else if (setting.l("EncodeHash"))
+            else if (setting.Is("EncodeHash"))
             {
-                if (setting.p())
+                if (setting.IsGet())
                 {
                     return encodeHash.ToString() ?? "";
                 }
                 else
                 {
-                    encodeHash = setting.g();
+                    encodeHash = setting.BoolValue();
                 }
             }
             else

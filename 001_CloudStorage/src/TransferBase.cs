@@ -228,65 +228,65 @@ namespace CloudStorage {
     }
 
     protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest args) {
-      if (args.H("AccumulatePages")) {
-        if (args.a()) return AccumulatePages ? "True" : "False";
-        AccumulatePages = args.T();
+      if (args.Matches("AccumulatePages")) {
+        if (args.IsQuery()) return AccumulatePages ? "True" : "False";
+        AccumulatePages = args.GetBool();
       }
-      else if (args.H("AllowTransferEventOnly")) {
-        if (args.a()) return AllowTransferEventOnly ? "True" : "False";
-        AllowTransferEventOnly = args.T();
+      else if (args.Matches("AllowTransferEventOnly")) {
+        if (args.IsQuery()) return AllowTransferEventOnly ? "True" : "False";
+        AllowTransferEventOnly = args.GetBool();
       }
-      else if (args.H("DownloadTempFile")) {
-        if (args.a()) return DownloadTempFile.GetText();
-        DownloadTempFile.Set(args.U());
+      else if (args.Matches("DownloadTempFile")) {
+        if (args.IsQuery()) return DownloadTempFile.GetText();
+        DownloadTempFile.Set(args.GetValue());
       }
-      else if (args.H("EncryptionIV")) {
-        if (args.a()) return GetEncryptionIv();
-        SetEncryptionIv(args.U());
+      else if (args.Matches("EncryptionIV")) {
+        if (args.IsQuery()) return GetEncryptionIv();
+        SetEncryptionIv(args.GetValue());
       }
-      else if (args.H("EncryptionKey")) {
-        if (args.a()) return GetEncryptionKey();
-        SetEncryptionKey(args.U());
+      else if (args.Matches("EncryptionKey")) {
+        if (args.IsQuery()) return GetEncryptionKey();
+        SetEncryptionKey(args.GetValue());
       }
-      else if (args.H("EncryptionPasswordKDF")) {
-        if (args.a()) return GetEncryptionKdf().ToString() ?? "";
-        SetEncryptionKdf(args.J());
+      else if (args.Matches("EncryptionPasswordKDF")) {
+        if (args.IsQuery()) return GetEncryptionKdf().ToString() ?? "";
+        SetEncryptionKdf(args.GetInt());
       }
-      else if (args.H("FragmentSize")) {
-        if (args.a()) return GetFragmentSize().ToString() ?? "";
-        SetFragmentSize(args.J());
+      else if (args.Matches("FragmentSize")) {
+        if (args.IsQuery()) return GetFragmentSize().ToString() ?? "";
+        SetFragmentSize(args.GetInt());
       }
-      else if (args.H("Interrupt")) {
-        if (args.a())
+      else if (args.Matches("Interrupt")) {
+        if (args.IsQuery())
           await base.d();
       }
-      else if (args.H("ProgressAbsolute")) {
-        if (args.a()) return ProgressAbsolute ? "True" : "False";
-        ProgressAbsolute = args.T();
+      else if (args.Matches("ProgressAbsolute")) {
+        if (args.IsQuery()) return ProgressAbsolute ? "True" : "False";
+        ProgressAbsolute = args.GetBool();
       }
-      else if (args.H("ProgressStep")) {
-        if (args.a()) return GetProgressStep().ToString() ?? "";
-        SetProgressStep(args.J());
+      else if (args.Matches("ProgressStep")) {
+        if (args.IsQuery()) return GetProgressStep().ToString() ?? "";
+        SetProgressStep(args.GetInt());
       }
-      else if (args.H("RawRequest") || args.H("FullRequest")) {
+      else if (args.Matches("RawRequest") || args.Matches("FullRequest")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawRequestBuffer.GetText();
+        if (args.IsQuery()) return RawRequestBuffer.GetText();
       }
-      else if (args.H("RawResponse") || args.H("FullResponse")) {
+      else if (args.Matches("RawResponse") || args.Matches("FullResponse")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawResponseBuffer.GetText();
+        if (args.IsQuery()) return RawResponseBuffer.GetText();
       }
-      else if (args.H("TempPath")) {
-        if (args.a()) return TempPathBuffer.GetText();
-        TempPathBuffer.Set(args.U());
+      else if (args.Matches("TempPath")) {
+        if (args.IsQuery()) return TempPathBuffer.GetText();
+        TempPathBuffer.Set(args.GetValue());
       }
-      else if (args.H("TransferredDataLimit")) {
-        if (args.a()) return TransferredDataLimit.ToString() ?? "";
-        TransferredDataLimit = args.K();
+      else if (args.Matches("TransferredDataLimit")) {
+        if (args.IsQuery()) return TransferredDataLimit.ToString() ?? "";
+        TransferredDataLimit = args.GetLong();
       }
-      else if (args.H("UsePlatformHash")) {
-        if (args.a()) return UsePlatformHash ? "True" : "False";
-        SetUsePlatformHash(args.T());
+      else if (args.Matches("UsePlatformHash")) {
+        if (args.IsQuery()) return UsePlatformHash ? "True" : "False";
+        SetUsePlatformHash(args.GetBool());
       }
       else {
         return await base.ExecuteBaseRequestAsync(args);

@@ -58,32 +58,32 @@ namespace CloudStorage {
 		}
 
 		protected internal override string GetOrSetProperty(ConfigLine setting) {
-			if (setting.l("XChildCount")) {
-				if (setting.p()) return this.ChildCount().ToString() ?? "";
-			} else if (setting.l("XChildName")) {
-				if (setting.p()) {
-					int index = setting.v();
+			if (setting.Is("XChildCount")) {
+				if (setting.IsGet()) return this.ChildCount().ToString() ?? "";
+			} else if (setting.Is("XChildName")) {
+				if (setting.IsGet()) {
+					int index = setting.getIndex();
 					// An out-of-range index returns an empty string instead of throwing.
 					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).p();
 				}
-			} else if (setting.l("XChildXText")) {
-				if (setting.p()) {
-					int index = setting.v();
+			} else if (setting.Is("XChildXText")) {
+				if (setting.IsGet()) {
+					int index = setting.getIndex();
 					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).Z();
 				}
-			} else if (setting.l("XElement")) {
-				if (setting.p()) return ElementName();
-			} else if (setting.l("XParent")) {
-				if (setting.p()) return this.ParentNode();
-			} else if (setting.l("XPath")) {
+			} else if (setting.Is("XElement")) {
+				if (setting.IsGet()) return ElementName();
+			} else if (setting.Is("XParent")) {
+				if (setting.IsGet()) return this.ParentNode();
+			} else if (setting.Is("XPath")) {
 				// XPath is the only readable entry here that can also be set; a set moves the
 				// cursor for later reads.
-				if (setting.p()) return NodePath();
-				this.SetPath(setting.e());
-			} else if (setting.l("XSubTree")) {
-				if (setting.p()) return SubTree();
-			} else if (setting.l("XText")) {
-				if (setting.p()) return NodeText();
+				if (setting.IsGet()) return NodePath();
+				this.SetPath(setting.GetValue());
+			} else if (setting.Is("XSubTree")) {
+				if (setting.IsGet()) return SubTree();
+			} else if (setting.Is("XText")) {
+				if (setting.IsGet()) return NodeText();
 			} else {
 				return base.GetOrSetProperty(setting);
 			}

@@ -79,20 +79,20 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
   protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
     // OverwriteOnRename with no value reads back the current flag as "True" or "False"; with a
     // value it sets the flag and returns an empty string.
-    if (request.H("OverwriteOnRename")) {
-      if (request.a())
+    if (request.Matches("OverwriteOnRename")) {
+      if (request.IsQuery())
         return j.ToString();
 
-      j = request.T();
+      j = request.GetBool();
       return "";
     }
 
     // These options are taken by the base client but rejected here, so setting or reading one
     // throws error 202 instead of reaching the base handler.
-    if (request.H("EnableTransferAcceleration") || request.H("UseTransferAcceleration") ||
-        request.H("StorageClass") || request.H("ProductToken") || request.H("UserToken") ||
-        request.H("UseServerSideEncryption")) {
-      throw new ApiException(202, "Unknown config property name \"" + request.n() + "\".");
+    if (request.Matches("EnableTransferAcceleration") || request.Matches("UseTransferAcceleration") ||
+        request.Matches("StorageClass") || request.Matches("ProductToken") || request.Matches("UserToken") ||
+        request.Matches("UseServerSideEncryption")) {
+      throw new ApiException(202, "Unknown config property name \"" + request.GetName() + "\".");
     }
 
     return await base.ExecuteBaseRequestAsync(request);

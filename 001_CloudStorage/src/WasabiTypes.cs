@@ -40,11 +40,11 @@ namespace CloudStorage {
 		/// <summary>The settings of the S3 client: Bucket, AccessKey, SecretKey, Region and URL (the endpoint);
 		/// the rest go to the transfer settings.</summary>
 		protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
-			if (request.H("Bucket")) { if (request.a()) return htl.GetText(); htl.Set(request.U()); return ""; }
-			if (request.H("AccessKey")) { if (request.a()) return accessKey; accessKey = request.U() ?? ""; return ""; }
-			if (request.H("SecretKey")) { if (request.a()) return ""; secretKey = request.U() ?? ""; return ""; }
-			if (request.H("Region")) { if (request.a()) return region; region = request.U() ?? ""; return ""; }
-			if (request.H("URL")) { if (request.a()) return ServiceUrl(); url = (request.U() ?? "").TrimEnd('/'); return ""; }
+			if (request.Matches("Bucket")) { if (request.IsQuery()) return htl.GetText(); htl.Set(request.GetValue()); return ""; }
+			if (request.Matches("AccessKey")) { if (request.IsQuery()) return accessKey; accessKey = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("SecretKey")) { if (request.IsQuery()) return ""; secretKey = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("Region")) { if (request.IsQuery()) return region; region = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("URL")) { if (request.IsQuery()) return ServiceUrl(); url = (request.GetValue() ?? "").TrimEnd('/'); return ""; }
 			return await base.ExecuteBaseRequestAsync(request);
 		}
 

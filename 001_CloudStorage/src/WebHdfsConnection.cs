@@ -98,17 +98,17 @@ namespace CloudStorage {
 			this.InitializeState();
 		}
 		protected override internal string GetOrSetProperty(ConfigLine line) {
-			if (line.l("CreatePermission")) {
-				if (line.p()) return this.createPermission.GetText();
-				this.createPermission.Set(line.e());
+			if (line.Is("CreatePermission")) {
+				if (line.IsGet()) return this.createPermission.GetText();
+				this.createPermission.Set(line.GetValue());
 			}
-			else if (line.l("HomeDir") && line.p()) {
+			else if (line.Is("HomeDir") && line.IsGet()) {
 				this.GetHomeDirectory(rdf);
 				return rdf.GetText();
 			}
-			else if (line.l("RecursiveDelete")) {
-				if (line.p()) return recursiveDelete ? "True" : "False";
-				recursiveDelete = line.g();
+			else if (line.Is("RecursiveDelete")) {
+				if (line.IsGet()) return recursiveDelete ? "True" : "False";
+				recursiveDelete = line.BoolValue();
 			}
 			else {
 				return base.GetOrSetProperty(line);

@@ -155,24 +155,24 @@ namespace CloudStorage
 
 		protected internal async override Task<string> GetConfigValueAsync(CommandRequest request) {
 			String result;
-			if (request.H("CreatePermission")) {
-				if (request.a()) {
+			if (request.Matches("CreatePermission")) {
+				if (request.IsQuery()) {
 					result = createPermission.GetText();
 					return result;
 				}
-				createPermission.Set(request.U());
+				createPermission.Set(request.GetValue());
 			}
-			else if (request.H("HomeDir") && request.a()) {
+			else if (request.Matches("HomeDir") && request.IsQuery()) {
 				await this.GetHomeDirectoryAsync(ExtraBuffer);
 				result = ExtraBuffer.GetText();
 				return result;
 			}
-			else if (request.H("RecursiveDelete")) {
-				if (request.a()) {
+			else if (request.Matches("RecursiveDelete")) {
+				if (request.IsQuery()) {
 					result = (recursiveDelete ? "True" : "False");
 					return result;
 				}
-				recursiveDelete = request.T();
+				recursiveDelete = request.GetBool();
 			}
 			else {
 				String baseResult = await base.GetConfigValueAsync(request);

@@ -87,162 +87,162 @@ namespace CloudStorage {
     /// Names not handled here go to the base class.
     /// </summary>
     protected internal override async Task<string> G(CommandRequest request) {
-      if (request.H("IgnoreBadAttributePrefixes")) {
-        if (request.a()) {
+      if (request.Matches("IgnoreBadAttributePrefixes")) {
+        if (request.IsQuery()) {
           return GetIgnoreBadAttributePrefixes().ToString() ?? "";
         }
         else {
-          SetIgnoreBadAttributePrefixes(request.T());
+          SetIgnoreBadAttributePrefixes(request.GetBool());
           return "";
         }
       }
-      if (request.H("IgnoreBadElementPrefixes")) {
-        if (request.a()) {
+      if (request.Matches("IgnoreBadElementPrefixes")) {
+        if (request.IsQuery()) {
           return GetIgnoreBadElementPrefixes().ToString() ?? "";
         }
         else {
-          SetIgnoreBadElementPrefixes(request.T());
+          SetIgnoreBadElementPrefixes(request.GetBool());
           return "";
         }
       }
-      if (request.H("CacheContent")) {
-        if (request.a()) {
+      if (request.Matches("CacheContent")) {
+        if (request.IsQuery()) {
           return GetCacheContent().ToString() ?? "";
         }
         else {
-          SetCacheContent(request.T());
+          SetCacheContent(request.GetBool());
           return "";
         }
       }
-      if (request.H("DisableEvalEntityEvent")) {
-        if (request.a()) {
+      if (request.Matches("DisableEvalEntityEvent")) {
+        if (request.IsQuery()) {
           return GetDisableEvalEntityEvent().ToString() ?? "";
         }
         else {
-          SetDisableEvalEntityEvent(request.T());
+          SetDisableEvalEntityEvent(request.GetBool());
           return "";
         }
       }
-      if (request.H("HTMLComments")) {
-        if (request.a()) {
+      if (request.Matches("HTMLComments")) {
+        if (request.IsQuery()) {
           return htmlComments.ToString() ?? "";
         }
         else {
-          htmlComments = request.T();
+          htmlComments = request.GetBool();
           return "";
         }
       }
-      if (request.H("ResolveXPathOnSet")) {
-        if (request.a()) {
+      if (request.Matches("ResolveXPathOnSet")) {
+        if (request.IsQuery()) {
           return resolveXPathOnSet.ToString() ?? "";
         }
         else {
-          resolveXPathOnSet = request.T();
+          resolveXPathOnSet = request.GetBool();
           return "";
         }
       }
-      if (request.H("CustomNamespace")) {
-        if (request.a()) {
+      if (request.Matches("CustomNamespace")) {
+        if (request.IsQuery()) {
           return "";
         }
         else {
-          AddCustomNamespace(request.U());
+          AddCustomNamespace(request.GetValue());
           return "";
         }
       }
-      if (request.H("PreserveWhitespace")) {
-        if (request.a()) {
+      if (request.Matches("PreserveWhitespace")) {
+        if (request.IsQuery()) {
           return preserveWhitespace.ToString() ?? "";
         }
         else {
-          preserveWhitespace = request.T();
+          preserveWhitespace = request.GetBool();
           return "";
         }
       }
-      if (request.H("ErrorOnEmptyAttr")) {
-        if (request.a()) {
+      if (request.Matches("ErrorOnEmptyAttr")) {
+        if (request.IsQuery()) {
           return errorOnEmptyAttr.ToString() ?? "";
         }
         else {
-          errorOnEmptyAttr = request.T();
+          errorOnEmptyAttr = request.GetBool();
           return "";
         }
       }
-      if (request.H("HasXPath")) {
-        if (!request.a()) {
-          return HasXPath(request.U()).ToString() ?? "";
+      if (request.Matches("HasXPath")) {
+        if (!request.IsQuery()) {
+          return HasXPath(request.GetValue()).ToString() ?? "";
         }
       }
-      if (request.H("CheckPendingException")) {
-        if (request.a()) {
+      if (request.Matches("CheckPendingException")) {
+        if (request.IsQuery()) {
           return checkPendingException.ToString() ?? "";
         }
         else {
-          checkPendingException = request.T();
+          checkPendingException = request.GetBool();
           return "";
         }
       }
-      if (request.H("AllowLeadingDigit")) {
-        if (request.a()) {
+      if (request.Matches("AllowLeadingDigit")) {
+        if (request.IsQuery()) {
           return GetAllowLeadingDigit().ToString() ?? "";
         }
         else {
-          SetAllowLeadingDigit(request.T());
+          SetAllowLeadingDigit(request.GetBool());
           return "";
         }
       }
-      if (request.H("XContents")) {
-        if (request.a()) {
+      if (request.Matches("XContents")) {
+        if (request.IsQuery()) {
           return GetContentXml();
         }
       }
-      if (request.H("RawText")) {
-        if (request.a()) {
+      if (request.Matches("RawText")) {
+        if (request.IsQuery()) {
           return GetRawText();
         }
       }
-      if (request.H("StringProcessingOptions")) {
-        if (request.a()) {
+      if (request.Matches("StringProcessingOptions")) {
+        if (request.IsQuery()) {
           return GetStringProcessingOptions().ToString() ?? "";
         }
         else {
-          SetStringProcessingOptions(request.J());
+          SetStringProcessingOptions(request.GetInt());
           return "";
         }
       }
       // Without caching, bufferOffset is added to turn a buffer-local index into an offset from
       // the start of the input.
-      if (request.H("CurrentElementOffset")) {
-        if (request.a()) {
+      if (request.Matches("CurrentElementOffset")) {
+        if (request.IsQuery()) {
           if (!cacheContent) return (bufferOffset + elementStart).ToString() ?? "";
           else return elementStart.ToString() ?? "";
         }
       }
-      if (request.H("ValidateLessThanSign")) {
-        if (request.a()) {
+      if (request.Matches("ValidateLessThanSign")) {
+        if (request.IsQuery()) {
           return validateLessThanSign.ToString() ?? "";
         }
         else {
-          validateLessThanSign = request.T();
+          validateLessThanSign = request.GetBool();
           return "";
         }
       }
-      if (request.H("AllowReservedCharacters")) {
-        if (request.a()) {
+      if (request.Matches("AllowReservedCharacters")) {
+        if (request.IsQuery()) {
           if (allowReservedCharacters) return "True";
           else return "False";
         }
         else {
-          allowReservedCharacters = request.T();
+          allowReservedCharacters = request.GetBool();
           return "";
         }
       }
-      if (request.H("TreatEntityAsText")) {
-        if (request.a()) {
+      if (request.Matches("TreatEntityAsText")) {
+        if (request.IsQuery()) {
           return GetTreatEntityAsText().ToString() ?? "";
         }
         else {
-          SetTreatEntityAsText(request.T());
+          SetTreatEntityAsText(request.GetBool());
           return "";
         }
       }
