@@ -47,8 +47,8 @@ namespace CloudStorage {
    await g("fileInfo",false);
    await dud.LE();
    await T(request.GetText(),2,dud.r());
-   ((ClientBase)this).v("/json/fileId");
-   return I();
+   ((ClientBase)this).SelectPath("/json/fileId");
+   return GetResponseText();
   }
   internal async Task UpdateBucketAsync(string bucketId,string bucketType,bool includeBucketInfo) {
    // Nothing is sent when there is no bucket type and no bucket info, so an empty update never

@@ -30,8 +30,8 @@ namespace CloudStorage {
             }
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
-            v("/json/fileId");
-            return I();
+            SelectPath("/json/fileId");
+            return GetResponseText();
         }
         /// <summary>
         /// Copies into part number partNumber of the large file multipartFileId; nothing is read
@@ -77,11 +77,11 @@ namespace CloudStorage {
             await T(request.GetText(), 2, dud.r());
             // The result is the key id, a newline, then the key itself, for example "id\nsecret";
             // callers must split on the first newline.
-            v("/json/applicationKeyId");
-            ics.Set(I());
+            SelectPath("/json/applicationKeyId");
+            ics.Set(GetResponseText());
             ics.Append('\n');
-            v("/json/applicationKey");
-            ics.Append(I());
+            SelectPath("/json/applicationKey");
+            ics.Append(GetResponseText());
             return ics.GetText();
         }
         public async Task<string> CreateBucketAsync(string bucketName, string bucketType) {
@@ -100,8 +100,8 @@ namespace CloudStorage {
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
             // Returns the new bucket's id from the response.
-            v("/json/bucketId");
-            return I();
+            SelectPath("/json/bucketId");
+            return GetResponseText();
         }
     }
 }

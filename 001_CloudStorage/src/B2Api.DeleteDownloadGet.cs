@@ -151,7 +151,7 @@ namespace CloudStorage
             jR("accountId", cwb.e());
             jR("bucketId", BucketId);
             await T(request.GetText(), 1, "");
-            base.v("/json/buckets");
+            base.SelectPath("/json/buckets");
             // The listing is filtered by bucket id, so an empty result means the bucket does not
             // exist.
             if(base.C() == 0) throw new ApiException(600, "Server Error [not_found]: Bucket not found.");
@@ -193,8 +193,8 @@ namespace CloudStorage
             jI("validDurationInSeconds", ValidityDuration);
             await T(request.GetText(), 1, "");
             // Returns the token read from this response field.
-            base.v("/json/authorizationToken");
-            return I();
+            base.SelectPath("/json/authorizationToken");
+            return GetResponseText();
         }
 
         /// <summary>
@@ -210,8 +210,8 @@ namespace CloudStorage
             jR("bucketId", BucketId);
             jR("fileName", FileName);
             await T(request.GetText(), 1, "");
-            base.v("/json/fileId");
-            return I();
+            base.SelectPath("/json/fileId");
+            return GetResponseText();
         }
 
     }

@@ -1288,7 +1288,7 @@ namespace CloudStorage {
 					string path = "/json/files";
 					int count = 0;
 					if (c.ResponseJson.cU(path)) {
-						c.v(path);
+						c.SelectPath(path);
 						count = c.C();
 					}
 					for (int index = 1; index <= count; index++) {
@@ -1480,7 +1480,7 @@ namespace CloudStorage {
 				B2Api c = Client;
 				string path = "/json/buckets";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					BucketEntry bucket = new BucketEntry(c.Text(item + "/bucketId"), c.Text(item + "/bucketName"), c.Text(item + "/bucketType"), c.Number(item + "/revision"));
@@ -1531,7 +1531,7 @@ namespace CloudStorage {
 				B2Api c = Client;
 				string path = "/json/files";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					UploadEvents file = new UploadEvents();
@@ -1632,7 +1632,7 @@ namespace CloudStorage {
 				B2Api c = Owner;
 				string path = "/json/parts";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					PartInfo2 part = new PartInfo2((int)c.Number(item + "/partNumber"), c.Text(item + "/contentSha1"), c.Number(item + "/contentLength"),

@@ -103,12 +103,12 @@ namespace CloudStorage {
 		private void ce(TextBuffer2 body) { ReadBodyText(body); }
 		private Task Gs(TextBuffer2 body) { return ParseResponseAsync(body); }
 		/// <summary>The selected message is empty.</summary>
-		private bool pJ() { return I().Length == 0; }
+		private bool pJ() { return GetResponseText().Length == 0; }
 
 		/// <summary>Reads the value at a JSON path into value when it is there (and, with skipNull, not null).</summary>
 		private async Task<bool> a(string path, bool skipNull, TextBuffer2 value) {
 			if (!await l(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
-			value.Set(I());
+			value.Set(GetResponseText());
 			return true;
 		}
 		private Task<bool> GetKeyPropsAsync(string path, bool skipNull, TextView value) { return a(path, skipNull, value.Buffer); }
@@ -168,7 +168,7 @@ namespace CloudStorage {
 		private Task pY() {
 			string path = "/json/keys";
 			if (!ResponseJson.cU(path)) return Task.FromResult(0);
-			v(path);
+			SelectPath(path);
 			for (int count = C(), index = 1; index <= count; index++) {
 				string item = path + "/[" + index + "]";
 				KeyInfo key = new KeyInfo();
@@ -176,8 +176,8 @@ namespace CloudStorage {
 				key.W(Text(item + "/keyName"));
 				StringList2 capabilities = new StringList2();
 				if (ResponseJson.cU(item + "/capabilities")) {
-					v(item + "/capabilities");
-					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.b(I()); }
+					SelectPath(item + "/capabilities");
+					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.b(GetResponseText()); }
 				}
 				TextBuffer2 joined = new TextBuffer2();
 				WriteJoinedValues(capabilities, ",", joined);
@@ -195,8 +195,8 @@ namespace CloudStorage {
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
 			if (!ResponseJson.cU(path)) return "";
-			v(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : I();
+			SelectPath(path);
+			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
 		}
 		/// <summary>The number at a JSON path (0 when absent or null).</summary>
 		private long Number(string path) {

@@ -74,7 +74,7 @@ namespace CloudStorage
                 due.C("/json/code");
                 log.Format("Server Error [%s]", new object[1]
                 {
-                    I()
+                    GetResponseText()
                 });
                 bool hasMessage = await l("/json/message");
                 if (hasMessage)
@@ -82,7 +82,7 @@ namespace CloudStorage
                     if (!pJ())
                         log.AppendFormat(": %s", new object[1]
                         {
-                            (object) I()
+                            (object) GetResponseText()
                         });
                 }
             }

@@ -753,7 +753,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// </summary>
 	private void AddMetadataList(String path, String eventTarget, String eventContext, ObjectList2 entries) {
 		bool shouldFire = base.GetLength(eventTarget) > 0;
-		base.v(path);
+		base.SelectPath(path);
 		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
 		// from 1 to count inclusive, and a count of 0 runs no passes.
 		for (int count = base.C(), index = 1; !(index > count); index++) {
@@ -765,12 +765,12 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 			if (entries != null) {
 				FileInfoEntry2 entry = new FileInfoEntry2();
 				entry.J(this.q());
-				entry.p(this.I());
+				entry.p(this.GetResponseText());
 				entries.Add(entry);
 			}
 			if (shouldFire) {
 				// The event gets the same two values as the collected entry for this index.
-				FireMetadataList(eventTarget,eventContext,this.q(),this.I());
+				FireMetadataList(eventTarget,eventContext,this.q(),this.GetResponseText());
 			}
 		}
 	}

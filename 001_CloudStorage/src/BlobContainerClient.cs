@@ -342,7 +342,7 @@ namespace CloudStorage {
         if (l("C:", item, 2) == 0) listType = 0; else if (l("U:", item, 2) == 0) listType = 1; else if (l("L:", item, 2) == 0) listType = 2; else throw new ApiException(202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
         if (!(base.GetLength(item) > 2)) throw new ApiException(202, "Malformed block string; each item must include a block Id.");
         // With the default separator, "C:abc,L:def" adds two blocks, of types 0 and 2.
-        this.AddBlockToList(StringUtil2.md(item, 2), listType);
+        this.AddBlockToList(StringUtil2.SubstringFrom(item, 2), listType);
       }
     }
     private RequestContext FindMatchingHeader(string name) {

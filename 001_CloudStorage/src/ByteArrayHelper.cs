@@ -28,7 +28,7 @@ namespace CloudStorage {
 		}
 		public static bool fC(string text) { return StringUtil2.VS(text); }
 		public static string eM(string text, int start) { return StringUtil2.SubstringFrom(text, start); }
-		public static string jx(string text, int start, int end) { return StringUtil2.K(text, start, end); }
+		public static string jx(string text, int start, int end) { return StringUtil2.Substring(text, start, end); }
 		public static long pK(string text) { return TextFormat.ParseLong(text); }
 		public static int po(string text) { return (int)TextFormat.ParseLong(text); }
 		public static string[] J(string text, string separator, bool trim, bool keepEmpty) { return StringUtil2.J(text, separator, trim, keepEmpty); }

@@ -100,7 +100,7 @@ namespace CloudStorage {
 		public CertificateContainer() { }
 		internal CertificateContainer(CertEntry entry, int storeType) {
 			data = entry.q();
-			container.M(StringUtil2.Vf(ChainValidator.CertificatePem(entry.q())), "");
+			container.M(StringUtil2.GetBytes(ChainValidator.CertificatePem(entry.q())), "");
 			container.S("*");
 			if (container.Selected() != null) container.Selected().PrivateKey = entry.PrivateKey;
 			type = storeType;
@@ -115,7 +115,7 @@ namespace CloudStorage {
 				p7.G(12, data, "");
 				var pem = new StringBuilder();
 				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.q()));
-				container.M(StringUtil2.Vf(pem.ToString()), "");
+				container.M(StringUtil2.GetBytes(pem.ToString()), "");
 				type = 12;
 			} else {
 				container.M(data, password);

@@ -169,7 +169,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		return exportedContent;
 	}
 	internal string GetOutputFormatName() {
-		if (StringUtil2.my(outputFormat, "OpenSSHPublicKey"))
+		if (StringUtil2.EqualsIgnoreCase(outputFormat, "OpenSSHPublicKey"))
 			return "OpenSSH";
 		return outputFormat;
 	}
@@ -307,7 +307,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.VH(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
+					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
@@ -326,7 +326,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					certificate.C(state);
 				}
 			} else {
-				byte[] smime = StringUtil2.VH(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
+				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
@@ -469,7 +469,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			return result;
 		} else if (coll.Matches("PKCS11ParseStore")) {
 			string input = coll.GetValue();
-			var parts = StringUtil2.mf(input, ";");
+			var parts = StringUtil2.Split(input, ";");
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
 			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
@@ -494,14 +494,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		string ext = GetOutputFormatName();
 
 		Hashtable ht = new Hashtable();
-		if (StringUtil2.my("JWK", ext))
+		if (StringUtil2.EqualsIgnoreCase("JWK", ext))
 			ht.Add("CertAttrs", certificate.U());
 
 		if (certComment.Length > 0)
 			ht.Add("Comment", certComment);
 
 		try {
-			if (StringUtil2.my("P7B", ext))
+			if (StringUtil2.EqualsIgnoreCase("P7B", ext))
 				exportedContent = certificate.pc();
 			else
 				exportedContent = ChainValidator.E(certificate.Z(), ext, false, "", ht);
@@ -518,7 +518,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			throw ex;
 		}
 
-		if (!StringUtil2.VH(sa)) {
+		if (!StringUtil2.IsNullOrEmpty(sa)) {
 			CertFileStream ipworksssl = null;
 			try {
 				ipworksssl = new CertFileStream(sa);
@@ -648,10 +648,10 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogInfo("Parsing the input certificate. (data: " + sa
 					+ ", password: " + (string.IsNullOrEmpty(sb) ? "" : "********")
 					+ ", subject: " + sc + ")");
-		LogStoreContent(StringUtil2.Vf(sa), "Input certificate");
+		LogStoreContent(StringUtil2.GetBytes(sa), "Input certificate");
 		CertificateContainer pfx = new CertificateContainer();
 		try {
-			pfx.p(StringUtil2.Vf(sa), sb);
+			pfx.p(StringUtil2.GetBytes(sa), sb);
 			pfx.T(sc);
 		} finally {
 			LogInfo(pfx.fs());
@@ -763,11 +763,11 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.W()));
 		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
 		// combination is encoded here.
-		if (exportCertificate.Y() && exportKey && (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat)))
+		if (exportCertificate.Y() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
 			exportedContent = ExportToPfx(sb);
 		else {
 			Hashtable ht = new Hashtable();
-			if (StringUtil2.my("JWK", _exportFormat)) {
+			if (StringUtil2.EqualsIgnoreCase("JWK", _exportFormat)) {
 				if (jwkExportX5c == true) {
 					CertificateHandle[] certChain = certificate.pm();
 					if (certChain != null && certChain.Length > 0) {
@@ -805,7 +805,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("\n\tComment: " + certComment);
 				CollectionUtil.j(ht, "Comment", certComment);
 			}
-			if (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat))
+			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
 				CollectionUtil.j(ht, "FakeCertSubject", certificate.po());
 
 			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
@@ -813,17 +813,17 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogInfo("Successfully exported certificate.");
 		LogStoreContent(exportedContent, "Exported certificate content");
 		if (encodeExportedCert) {
-			if (StringUtil2.my(_exportFormat, "P7B") || StringUtil2.my(_exportFormat, "PKCS12") || StringUtil2.my(_exportFormat, "PFX"))
+			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX"))
 				LogInfo("Encoding the exported certificate data in Base64 format.");
 
-			if (StringUtil2.my(_exportFormat, "P7B"))
+			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B"))
 				exportedContent = StringUtil2.b(exportedContent, "PKCS7");
-			else if (StringUtil2.my(_exportFormat, "PFX") || StringUtil2.my(_exportFormat, "PKCS12"))
+			else if (StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12"))
 				exportedContent = StringUtil2.Y(exportedContent);
 		}
 
 		try {
-			if (!StringUtil2.VH(sa)) {
+			if (!StringUtil2.IsNullOrEmpty(sa)) {
 				LogInfo("Writing exported certificate data to file: " + sa + ".");
 				using (FileStream f = new FileStream(sa, FileMode.Create, FileAccess.Write, FileShare.None))
 					await f.WriteAsync(exportedContent, 0, exportedContent.Length);
@@ -843,7 +843,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		keys.fT();
 
 		try {
-			string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+			string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
 			// to.
 			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
@@ -915,7 +915,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				extensions.cM(entry);
 			}
 
-			if (!StringUtil2.VH(requestSubjectAltNames)) {
+			if (!StringUtil2.IsNullOrEmpty(requestSubjectAltNames)) {
 				CertificateExtension altNames = ChainValidator.eb(requestSubjectAltNames);
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
@@ -942,7 +942,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				extensions.cM(entry);
 			}
 
-			if (!StringUtil2.VH(requestExtendedKeyUsage)) {
+			if (!StringUtil2.IsNullOrEmpty(requestExtendedKeyUsage)) {
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.37");
@@ -976,7 +976,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					ChainValidator.H(key, keyBlob, false, false, "");
 				}
 				else {
-					string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+					string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 					key = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
 				}
 			}
@@ -998,7 +998,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		CertificateStoreHandler store = certificate.D();
 		try {
 			result = store.A(sa, j, validityOffset, validityTime, signatureAlgorithm);
-			if (!StringUtil2.VH(result))
+			if (!StringUtil2.IsNullOrEmpty(result))
 				return result;
 		} catch (Exception ex) {
 			LogInfo("CSR signing via Windows API failed: " + ApiException.b(ex));
@@ -1321,7 +1321,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								if (store == null) {
 									store = new SystemCertStore();
-									store.G(6, StringUtil2.Vf(path), (string)null);
+									store.G(6, StringUtil2.GetBytes(path), (string)null);
 									KeyCacheEntry entry = new KeyCacheEntry();
 									entry.Store = store;
 									entry.Timestamp = fileInfo.I();
@@ -1390,7 +1390,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				for (int s = 0; s < storeTypes.Length; s++) {
 					bool found = false;
 					for (int n = 0; n < storeNames.Length; n++) {
-						fileStore.G(storeTypes[s], StringUtil2.Vf(storeNames[n]), string.Empty);
+						fileStore.G(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
 						try {
 							try {
 								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);

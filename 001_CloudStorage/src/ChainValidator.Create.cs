@@ -367,7 +367,7 @@ namespace CloudStorage {
 				if (comment.Length > 0) pem.Append(comment).Append("\r\n");
 				pem.Append(CertificatePem(entry.q()));
 				if (key != null) pem.Append(eS(key, ""));
-				return StringUtil2.Vf(pem.ToString());
+				return StringUtil2.GetBytes(pem.ToString());
 			}
 			case "DER": case "CER": return StringUtil2.W(entry.q());
 			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.q() });
@@ -394,7 +394,7 @@ namespace CloudStorage {
 						string json1 = name[4] == '6' ? value : name[4] == '1' ? "[" + string.Join(",", Array.ConvertAll(value.Split(','), t => quote(t))) + "]" : quote(value);
 						json.Append(",\"").Append(name.Substring(6)).Append("\":").Append(json1);
 					}
-				return StringUtil2.Vf(json.Append('}').ToString());
+				return StringUtil2.GetBytes(json.Append('}').ToString());
 			}
 			case "OPENSSH": case "SSH": case "OPENSSHPUBLICKEY": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
@@ -402,7 +402,7 @@ namespace CloudStorage {
 				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Xd(1).n(1));
 				var w = new SshWriter();
 				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Xd(1).n(0)).C()); w.fv(new KeyNumber(spki.Xd(0).n(0)).C());
-				return StringUtil2.Vf("ssh-rsa " + Convert.ToBase64String(w.K()) + (comment.Length > 0 ? " " + comment : ""));
+				return StringUtil2.GetBytes("ssh-rsa " + Convert.ToBase64String(w.K()) + (comment.Length > 0 ? " " + comment : ""));
 			}
 			default: throw new ApiException(292, "Unsupported format: " + format);
 			}
@@ -422,7 +422,7 @@ namespace CloudStorage {
 				foreach (string name in new[] { "MY", "ROOT", "CA" }) {
 					var store = new FileCertStore();
 					try {
-						store.G(type, StringUtil2.Vf(name), "");
+						store.G(type, StringUtil2.GetBytes(name), "");
 						CertEntry hit = store.sz(search) ?? store.yy(search, null);
 						if (hit == null) continue;
 						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;

@@ -108,7 +108,7 @@ namespace CloudStorage
                     for (int i = 0; i < Headers.C(); i += 2)
                     {
                         string currHeader = (string)Headers.C(i);
-                        if (StringUtil2.my(currHeader, "Content-Type"))
+                        if (StringUtil2.EqualsIgnoreCase(currHeader, "Content-Type"))
                             req.ContentType = (string)Headers.C(i + 1);
                         else
                             req.Headers.Add((string)Headers.C(i), (string)Headers.C(i + 1));
@@ -190,7 +190,7 @@ namespace CloudStorage
 
                 if (retval == HostNameMatcher.iie)
                 {
-                    if (!StringUtil2.VH(Host))
+                    if (!StringUtil2.IsNullOrEmpty(Host))
                     {
                         string[] arr = ChainValidator.Qw(Host);
                         ObjectList2 al = new ObjectList2();
@@ -232,7 +232,7 @@ namespace CloudStorage
                                 currChainCert = null;
                             }
 
-                            if (!StringUtil2.VH(Host))
+                            if (!StringUtil2.IsNullOrEmpty(Host))
                             {
                                 string[] arrHost = ChainValidator.Qw(Host);
                                 for (int i = 1; i < arrHost.Length; i++)
@@ -263,32 +263,32 @@ namespace CloudStorage
 
             if (retval == HostNameMatcher.iie)
             {
-                if (!StringUtil2.VH(ExpectedHost) && !HostNameMatcher.v(Certificate.po(), ExpectedHost) && !HostNameMatcher.I(Certificate.pR(), ExpectedHost))
+                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.v(Certificate.po(), ExpectedHost) && !HostNameMatcher.I(Certificate.pR(), ExpectedHost))
                 {
                     retval = 275u;
                     Errors[0] = "Server name does not match server certificate";
                 }
             }
 
-            if (!StringUtil2.VH(AllowedAlgorithms) && Certificate != null && Certificate.va() != null)
+            if (!StringUtil2.IsNullOrEmpty(AllowedAlgorithms) && Certificate != null && Certificate.va() != null)
             {
                 string sigAlg = Certificate.va().Trim();
                 bool supported = true;
-                if (StringUtil2.my(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.my(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
-                else if (StringUtil2.my(sigAlg, "dsa-with-sha256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "dsa");
-                else if (StringUtil2.my(sigAlg, "RSA_MD5")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "rsa");
-                else if (StringUtil2.my(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "rsa");
-                else if (StringUtil2.my(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "ecdsa");
-                else if (StringUtil2.my(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "ecdsa");
-                else if (StringUtil2.my(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "ecdsa");
-                else if (StringUtil2.my(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "ecdsa");
-                else if (StringUtil2.my(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "ecdsa");
+                if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "dsa-with-sha256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "ecdsa");
                 else
                 {
                     Errors[0] = "Unrecognized server certificate signature algorithm (" + sigAlg + ").";
@@ -361,7 +361,7 @@ namespace CloudStorage
                 {
                     // if we cannot find the cert which signed the CRL in the certificate chain,
                     // assume it is the targetHost cert
-                    if (!StringUtil2.VH(CrlHostname))
+                    if (!StringUtil2.IsNullOrEmpty(CrlHostname))
                     {
                         string[] hostArr = ChainValidator.Qw(CrlHostname);
                         for (int j = 0; j < hostArr.Length; j++)
@@ -466,7 +466,7 @@ namespace CloudStorage
                 arrCerts = null;
             }
 
-            if (certIssuer == null && !StringUtil2.VH(Host))
+            if (certIssuer == null && !StringUtil2.IsNullOrEmpty(Host))
             {
                 // if we have not find the issuer cert in the certificate chain.
                 // It may be the targetHost cert

@@ -25,7 +25,7 @@ namespace CloudStorage {
 		/// <summary>Reads the value at path into target; false (target untouched) when absent.</summary>
 		public async Task<bool> c(string path, TextBuffer2 target) {
 			if (!await l(path)) return false;
-			target.Set(I());
+			target.Set(GetResponseText());
 			return true;
 		}
 		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>

@@ -331,7 +331,7 @@ namespace CloudStorage {
                 this.WriteExtension(extensions, 45, pskModes.l(), 1);
             }
             if (IsIpAddress(ServerName)) {
-                byte[] hostBytes = StringUtil2.Vf(ServerName);
+                byte[] hostBytes = StringUtil2.GetBytes(ServerName);
                 extensions.D(0);
                 // Extension length is name + 1 (name type) + 2 (name length) + 2 (list length), so
                 // an 11-byte name gives 16, then 14 for the list.
@@ -367,7 +367,7 @@ namespace CloudStorage {
                     }
                     this.WriteExtension(extensions, 11, curves.l(), 1);
                 }
-                if (this.IsSignatureFlagSet() && !StringUtil2.VH(SignatureAlgorithmsLegacy)) {
+                if (this.IsSignatureFlagSet() && !StringUtil2.IsNullOrEmpty(SignatureAlgorithmsLegacy)) {
                     byte[] algorithms = ParseSignatureAlgorithmList(SignatureAlgorithmsLegacy);
                     if (algorithms.Length != 0) {
                         // Written by hand with a two-byte inner length. Nothing is sent when the
@@ -379,8 +379,8 @@ namespace CloudStorage {
                     }
                 }
             }
-            if (!StringUtil2.VH(ApplicationProtocols)) {
-                string[] protocols = StringUtil2.mf(ApplicationProtocols, ",");
+            if (!StringUtil2.IsNullOrEmpty(ApplicationProtocols)) {
+                string[] protocols = StringUtil2.Split(ApplicationProtocols, ",");
                 if (protocols.Length != 0) {
                     ByteReader protocolList = new ByteReader();
                     for (int index = 0; index < protocols.Length; index++) {

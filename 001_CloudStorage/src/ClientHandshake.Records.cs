@@ -215,58 +215,58 @@ namespace CloudStorage {
 
 		internal static string FormatCipherSuites(int[] suites) {
 			TextBuilder text = new TextBuilder();
-			text.uz("Cipher Suites:\r\n    ");
+			text.Append("Cipher Suites:\r\n    ");
 			for (int index = 0; index < suites.Length; index++) {
-				if (index > 0) text.uz(";\r\n    ");
-				text.uz(CipherSuiteNames.K(suites[index]));
+				if (index > 0) text.Append(";\r\n    ");
+				text.Append(CipherSuiteNames.K(suites[index]));
 			}
-			return (text.M());
+			return (text.GetText());
 		}
 
 		internal static string FormatSelectedVersion(int version) {
 			TextBuilder text = new TextBuilder();
-			text.uz("Selected TLS Version: ");
+			text.Append("Selected TLS Version: ");
 			switch (version) {
 				case 0x0303: {
-					text.uz("TLS1.2");
+					text.Append("TLS1.2");
 					break;
 				}
 				case 0x0302: {
-					text.uz("TLS1.1");
+					text.Append("TLS1.1");
 					break;
 				}
 				case 0x0301: {
-					text.uz("TLS1.0");
+					text.Append("TLS1.0");
 					break;
 				}
 				case 0x0300: {
-					text.uz("SSL3.0");
+					text.Append("SSL3.0");
 					break;
 				}
 				default: {
 					// Masks to the low 16 bits before the TLS1.3 check, so 0x10304 is tested as
 					// 0x0304.
 					if (TlsContext.a((short)((version)&(65535)))) {
-						text.uz("TLS1.3");
+						text.Append("TLS1.3");
 					} else {
-						text.uz(("Unknown (" + (version.ToString()) + ")"));
+						text.Append(("Unknown (" + (version.ToString()) + ")"));
 					}
 					break;
 				}
 			}
-			return (text.M());
+			return (text.GetText());
 		}
 
 		internal string DescribeEnabledVersions() {
 			TextBuilder text = new TextBuilder();
-			text.uz("Enabling TLS versions: ");
+			text.Append("Enabling TLS versions: ");
 			// Versions are listed from highest to lowest.
-			if (IsVersionFlagSet()) text.uz("TLS1.3 ");
-			if (IsSignatureFlagSet()) text.uz("TLS1.2 ");
-			if (IsHashFlagSet()) text.uz("TLS1.1 ");
-			if (IsCipherFlagSet()) text.uz("TLS1.0 ");
-			if (IsKeyExchangeFlagSet()) text.uz("SSL3.0");
-			return (text.M());
+			if (IsVersionFlagSet()) text.Append("TLS1.3 ");
+			if (IsSignatureFlagSet()) text.Append("TLS1.2 ");
+			if (IsHashFlagSet()) text.Append("TLS1.1 ");
+			if (IsCipherFlagSet()) text.Append("TLS1.0 ");
+			if (IsKeyExchangeFlagSet()) text.Append("SSL3.0");
+			return (text.GetText());
 		}
 
 		internal void LogMessage(string message) {  

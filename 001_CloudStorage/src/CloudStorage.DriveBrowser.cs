@@ -491,7 +491,7 @@ namespace CloudStorage
 						}
 					}
 					this.hasNextLink = awaiter2.GetResult();
-					this.owner.b(this.hasNextLink ? ((ClientBase)this.owner).I() : "");
+					this.owner.b(this.hasNextLink ? ((ClientBase)this.owner).GetResponseText() : "");
 				}
 				catch (Exception exception)
 				{

@@ -31,51 +31,51 @@ internal sealed partial class CodecOptions : IConnectionSettings
             {
                 if (current == ';')
                 {
-                    string name = entity.M();
+                    string name = entity.GetText();
                     // Numeric references are parsed as decimal only, from the text after '#'. A
                     // hex form such as "#x41" or a non-numeric body makes int.Parse throw.
                     if (name.StartsWith("#", StringComparison.Ordinal))
                     {
-                        int code = int.Parse(StringUtil2.md(name, 1));
-                        result.uz(pY(code));
-                    } else if (StringUtil2.my(name, "lt"))
+                        int code = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                        result.Append(pY(code));
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "lt"))
                     {
-                        result.uz('<');
-                    } else if (StringUtil2.my(name, "gt"))
+                        result.Append('<');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "gt"))
                     {
-                        result.uz('>');
-                    } else if (StringUtil2.my(name, "apos"))
+                        result.Append('>');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "apos"))
                     {
-                        result.uz('\'');
-                    } else if (StringUtil2.my(name, "quot"))
+                        result.Append('\'');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "quot"))
                     {
-                        result.uz('"');
-                    } else if (StringUtil2.my(name, "amp"))
+                        result.Append('"');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "amp"))
                     {
-                        result.uz('&');
+                        result.Append('&');
                     }
 
                     inEntity = false;
-                    entity.M(0);
+                    entity.SetLength(0);
                     name = null;
                 } else
                 {
-                    entity.uz(current);
+                    entity.Append(current);
                 }
             } else if (current == '&')
             {
                 inEntity = true;
             } else
             {
-                result.uz(current);
+                result.Append(current);
             }
         }
 
         // An entity left open at end of text is restored without its leading '&'. For example,
         // "a&b" yields "ab".
-        if (entity.x() > 0)
-            result.uz(entity.M());
-        this.c.dj(this.awn.o(result.M()));
+        if (entity.GetLength() > 0)
+            result.Append(entity.GetText());
+        this.c.dj(this.awn.o(result.GetText()));
     }
 
     private async Task EncodeEntities()
@@ -111,50 +111,50 @@ internal sealed partial class CodecOptions : IConnectionSettings
                             next = text[index + 1];
                             if (char.IsSurrogatePair(current, next))
                             {
-                                result.uz("&#" + r(current, next) + ";");
+                                result.Append("&#" + r(current, next) + ";");
                                 index++;
                             }
-                            else { result.uz("&#" + (int)current + ";"); }
+                            else { result.Append("&#" + (int)current + ";"); }
                         }
                     }
-                    else { result.uz("&#" + (int)current + ";"); }
+                    else { result.Append("&#" + (int)current + ";"); }
                 }
                 else if (current < 32 && (current == '\t' || current == '\n' || current == '\r'))
                 {
-                    result.uz(current);
+                    result.Append(current);
                 }
                 else
                 {
                     switch (current)
                     {
                         case '<':
-                            result.uz("&lt;");
+                            result.Append("&lt;");
                             break;
 
                         case '>':
-                            result.uz("&gt;");
+                            result.Append("&gt;");
                             break;
 
                         case '\'':
-                            result.uz("&apos;");
+                            result.Append("&apos;");
                             break;
 
                         case '"':
-                            result.uz("&quot;");
+                            result.Append("&quot;");
                             break;
 
                         case '&':
-                            result.uz("&amp;");
+                            result.Append("&amp;");
                             break;
 
                         default:
-                            result.uz(current);
+                            result.Append(current);
                             break;
                     }
                 }
             }
 
-            this.c.dj(StringUtil2.Vo(result.M()));
+            this.c.dj(StringUtil2.Vo(result.GetText()));
         }
     }
 
@@ -250,7 +250,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     if (toOutput)
                         this.c.dj(markers[0]);
                     else
-                        decoded.uz((char)(markers[0] & 0xFF));
+                        decoded.Append((char)(markers[0] & 0xFF));
                 } else
                 {
                     // Base64 pads the run with 61 '=' to a multiple of four. For example, "AGE"
@@ -266,11 +266,11 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     // The decoded bytes are big-endian UTF-16 units, so each pair makes one char.
                     // With an odd byte count, the last index + 1 is past the end of the array.
                     for (; index < bytes.Length; index += 2)
-                        text.uz((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
+                        text.Append((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
                     if (toOutput)
-                        this.c.dj(StringUtil2.Vo(text.M()));
+                        this.c.dj(StringUtil2.Vo(text.GetText()));
                     else
-                        decoded.uz(text.M());
+                        decoded.Append(text.GetText());
                     source = null;
                     bytes = null;
                     text = null;
@@ -282,7 +282,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     if (toOutput)
                         this.c.dj(current);
                     else
-                        decoded.uz((char)(current & 0xFF));
+                        decoded.Append((char)(current & 0xFF));
                 } else
                 {
                     // The mailbox variant writes 44 ',' in place of 47 '/' inside a run. It is
@@ -294,7 +294,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             }
         }
 
-        result = decoded.M();
+        result = decoded.GetText();
         decoded = null;
         encoded = null;
         markers = null;

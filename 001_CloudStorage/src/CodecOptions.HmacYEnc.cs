@@ -17,37 +17,37 @@ namespace CloudStorage
 
             try
             {
-                parts = StringUtil2.x(gwh, "-", true);
+                parts = StringUtil2.Split(gwh, "-", true);
 
-                if (StringUtil2.my("SHA1", parts[0]))
+                if (StringUtil2.EqualsIgnoreCase("SHA1", parts[0]))
                 {
                     algorithm = "HMACSHA1";
                 }
-                else if (StringUtil2.my("MD5", parts[0]))
+                else if (StringUtil2.EqualsIgnoreCase("MD5", parts[0]))
                 {
                     algorithm = "HMACMD5";
                 }
-                else if (StringUtil2.my("RIPEMD160", parts[0]))
+                else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0]))
                 {
                     algorithm = "HMACRIPEMD160";
                 }
-                else if (StringUtil2.my("SHA", parts[0]) && parts.Length == 2)
+                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2)
                 {
                     lengthIndex = 2;
 
-                    if (StringUtil2.my("224", parts[1]))
+                    if (StringUtil2.EqualsIgnoreCase("224", parts[1]))
                     {
                         algorithm = "HMACSHA224";
                     }
-                    else if (StringUtil2.my("256", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("256", parts[1]))
                     {
                         algorithm = "HMACSHA256";
                     }
-                    else if (StringUtil2.my("384", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("384", parts[1]))
                     {
                         algorithm = "HMACSHA384";
                     }
-                    else if (StringUtil2.my("512", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("512", parts[1]))
                     {
                         algorithm = "HMACSHA512";
                     }
@@ -240,7 +240,7 @@ namespace CloudStorage
                     case 1:
                         q(line, "=ybegin ");
                         nameIndex = line.IndexOf(" name=", StringComparison.Ordinal);
-                        gwn = nameIndex == -1 ? "" : StringUtil2.md(line, nameIndex + 6);
+                        gwn = nameIndex == -1 ? "" : StringUtil2.SubstringFrom(line, nameIndex + 6);
                         phase = line.IndexOf(" part=", StringComparison.Ordinal) != -1 ? 2 : 3;
                         break;
 

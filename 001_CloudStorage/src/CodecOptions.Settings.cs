@@ -141,7 +141,7 @@ namespace CloudStorage {
 						step = 1;
 					} else {
 						// Text up to the first space after "begin " is the file mode.
-						this.gwo = StringUtil2.K(text, 0, index);
+						this.gwo = StringUtil2.Substring(text, 0, index);
 						step = 3;
 						length = text.Length - (index + 1);
 						lineBuffer = new TextBuilder();
@@ -154,7 +154,7 @@ namespace CloudStorage {
 						int textLength = text.Length;
 						// Hold back the last character so a "\r\n" split across reads stays
 						// together.
-						lineBuffer.uz(StringUtil2.K(text, 0, textLength - 1));
+						lineBuffer.Append(StringUtil2.Substring(text, 0, textLength - 1));
 						text = await this.K(textLength - 1, 1);
 						// Only the held-back character came back, so the line never ends.
 						if (text.Length == 1)
@@ -166,7 +166,7 @@ namespace CloudStorage {
 						// "\r\n" at 5, so the name is "a.txt".
 						if (text.IndexOf("\r\n", StringComparison.Ordinal) + 1 == index)
 							index--;
-						text = lineBuffer.M() + StringUtil2.K(text, 0, index);
+						text = lineBuffer.GetText() + StringUtil2.Substring(text, 0, index);
 						// When the stored name ends with awg, this line is appended to it instead
 						// of replacing it.
 						if (this.gwn.EndsWith(CharsetHolder.awg, StringComparison.Ordinal))

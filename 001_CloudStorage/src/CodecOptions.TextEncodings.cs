@@ -54,39 +54,39 @@ namespace CloudStorage {
                 {
                     if (ch == ';') // decode encoded section
                     {
-                        string name = entity.M();
+                        string name = entity.GetText();
                         // decode
                         if (name.StartsWith("#", System.StringComparison.Ordinal)) {
                             // decode number
-                            int codePoint = int.Parse(StringUtil2.md(name, 1));
-                            decoded.uz(CodePointToString(codePoint));
-                        } else if (StringUtil2.my(name, "lt")) {
-                            decoded.uz('<');
-                        } else if (StringUtil2.my(name, "gt")) {
-                            decoded.uz('>');
-                        } else if (StringUtil2.my(name, "apos")) {
-                            decoded.uz('\'');
-                        } else if (StringUtil2.my(name, "quot")) {
-                            decoded.uz('"');
-                        } else if (StringUtil2.my(name, "amp")) {
-                            decoded.uz('&');
-                        } else if (StringUtil2.my(name, "gt")) {
-                            decoded.uz('>');
+                            int codePoint = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                            decoded.Append(CodePointToString(codePoint));
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "lt")) {
+                            decoded.Append('<');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "gt")) {
+                            decoded.Append('>');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "apos")) {
+                            decoded.Append('\'');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "quot")) {
+                            decoded.Append('"');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "amp")) {
+                            decoded.Append('&');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "gt")) {
+                            decoded.Append('>');
                         }
                         // end decode
                         inEntity = false;
-                        entity.M(0);
+                        entity.SetLength(0);
                     } else { // continue building encoded string
-                        entity.uz(ch);
+                        entity.Append(ch);
                     }
                 } else if (ch == '&') { // start of encoded section
                     inEntity = true;
                 } else { // not start of encoded section
-                    decoded.uz(ch);
+                    decoded.Append(ch);
                 }
             } // an unterminated section is written as it stands
-            if (inEntity) decoded.uz("&" + entity.M());
-            OutputStream.dj(EncodingHelpers.o(decoded.M()));
+            if (inEntity) decoded.Append("&" + entity.GetText());
+            OutputStream.dj(EncodingHelpers.o(decoded.GetText()));
         }
 
         /// <summary>
@@ -116,34 +116,34 @@ namespace CloudStorage {
                 // non-ascii chars will always get encoded
                 if (ch > 127) {
                     if (ch < 256 || !(i < text.Length - 1)) {
-                        encoded.uz("&#" + (int)ch + ";");
+                        encoded.Append("&#" + (int)ch + ";");
                     } else if (i < text.Length - 1) {
                         // test for surrogate pair
                         char next = text[i + 1];
                         if (char.IsSurrogatePair(ch, next)) {
-                            encoded.uz("&#" + ToCodePoint(ch, next) + ";");
+                            encoded.Append("&#" + ToCodePoint(ch, next) + ";");
                             i++;
                         } else {
-                            encoded.uz("&#" + (int)ch + ";");
+                            encoded.Append("&#" + (int)ch + ";");
                         }
                     }
                 } else {
                     // tab, newline and carriage return are written unchanged
                     if (ch == '\t' || ch == '\n' || ch == '\r') {
-                        encoded.uz(ch);
+                        encoded.Append(ch);
                     } else {
                         switch (ch) {
-                            case '<': encoded.uz("&lt;"); break;
-                            case '>': encoded.uz("&gt;"); break;
-                            case '\'': encoded.uz("&apos;"); break;
-                            case '"': encoded.uz("&quot;"); break;
-                            case '&': encoded.uz("&amp;"); break;
-                            default: encoded.uz(ch); break;
+                            case '<': encoded.Append("&lt;"); break;
+                            case '>': encoded.Append("&gt;"); break;
+                            case '\'': encoded.Append("&apos;"); break;
+                            case '"': encoded.Append("&quot;"); break;
+                            case '&': encoded.Append("&amp;"); break;
+                            default: encoded.Append(ch); break;
                         }
                     }
                 }
             }
-            OutputStream.dj(StringUtil2.Vo(encoded.M()));
+            OutputStream.dj(StringUtil2.Vo(encoded.GetText()));
         }
 
         /// <summary>
@@ -276,7 +276,7 @@ namespace CloudStorage {
         /// <returns>System.String.</returns>
         /// <exception cref="ApiException">Punycode overflow</exception>
         public static string PunycodeEncode(string input) {
-            if (StringUtil2.VH(input)) return ""; else {
+            if (StringUtil2.IsNullOrEmpty(input)) return ""; else {
                 TextBuffer2 output = new TextBuffer2();
                 // initial code point
                 int codePoint = 128;
@@ -343,7 +343,7 @@ namespace CloudStorage {
         /// <exception cref="ApiException">Invalid input.</exception>
         /// <exception cref="ApiException">Punycode overflow</exception>
         public static string PunycodeDecode(string input) {
-            if (StringUtil2.VH(input)) return ""; else {
+            if (StringUtil2.IsNullOrEmpty(input)) return ""; else {
                 TextBuilder output = new TextBuilder();
                 // initial code point and bias
                 int codePoint = 128;
@@ -357,7 +357,7 @@ namespace CloudStorage {
                 index = 0;
                 for (; index < delimiter; index++) {
                     if (!(input[index] < 128)) throw new ApiException(202, "Invalid input.");
-                    output.uz(input[index]);
+                    output.Append(input[index]);
                 }
                 int inputPos = delimiter > 0 ? delimiter + 1 : 0;
                 index = 0;
@@ -379,14 +379,14 @@ namespace CloudStorage {
                         weight *= 36 - threshold;
                         step += 36;
                     }
-                    bias = PunycodeAdapt(index - oldIndex, output.x() + 1, oldIndex == 0);
-                    if (index / (output.x() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
-                    codePoint += index / (output.x() + 1);
-                    index %= output.x() + 1;
+                    bias = PunycodeAdapt(index - oldIndex, output.GetLength() + 1, oldIndex == 0);
+                    if (index / (output.GetLength() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
+                    codePoint += index / (output.GetLength() + 1);
+                    index %= output.GetLength() + 1;
                     output.W(index, new char[] { (char)codePoint });
                     index++;
                 }
-                return output.M();
+                return output.GetText();
             }
         }
 
@@ -452,7 +452,7 @@ namespace CloudStorage {
             while (true) {
                 if (fromStream) ReportProgress();
                 read = input.uA();
-                if (read < 0) return result.M();
+                if (read < 0) return result.GetText();
                 byte value = (byte)(read & 0x007f);
                 if (!inBase64 && value == shift[0]) {
                     // start decode session
@@ -463,7 +463,7 @@ namespace CloudStorage {
                     inBase64 = false;
                     if (encoded.H() == 0) {
                         // was + - char 
-                        if (fromStream) OutputStream.dj(shift[0]); else result.uz((char)(shift[0] & 0xff));
+                        if (fromStream) OutputStream.dj(shift[0]); else result.Append((char)(shift[0] & 0xff));
                     } else {
                         // try add missing =:s
                         while (encoded.H() % 4 != 0) {
@@ -475,13 +475,13 @@ namespace CloudStorage {
                         byte[] bytes = decodedTarget.r();
                         TextBuilder chars = new TextBuilder();
                         for (int i = 0; i < bytes.Length; i += 2) {
-                            chars.uz((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
+                            chars.Append((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
                         }
-                        if (fromStream) OutputStream.dj(StringUtil2.Vo(chars.M())); else result.uz(chars.M());
+                        if (fromStream) OutputStream.dj(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
                     }
                 } else if (!inBase64) {
                     // normal char                     
-                    if (fromStream) OutputStream.dj(value); else result.uz((char)(value & 0xff));
+                    if (fromStream) OutputStream.dj(value); else result.Append((char)(value & 0xff));
                 } else {
                     // decoding session, convert , to /
                     if (isModifiedUtf7 && value == 44) value = 47;
@@ -643,24 +643,24 @@ namespace CloudStorage {
         /// <exception cref="ApiException">The HMAC algorithm is not supported.</exception>
         private void WriteHmac() {
             try {
-                string[] parts = StringUtil2.x(hashName, "-", true);
+                string[] parts = StringUtil2.Split(hashName, "-", true);
                 int lengthIndex = 1;
                 string algorithm = null;
-                if (StringUtil2.my("SHA1", parts[0])) {
+                if (StringUtil2.EqualsIgnoreCase("SHA1", parts[0])) {
                     algorithm = "HMACSHA1";
-                } else if (StringUtil2.my("MD5", parts[0])) {
+                } else if (StringUtil2.EqualsIgnoreCase("MD5", parts[0])) {
                     algorithm = "HMACMD5";
-                } else if (StringUtil2.my("RIPEMD160", parts[0])) {
+                } else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0])) {
                     algorithm = "HMACRIPEMD160";
-                } else if (StringUtil2.my("SHA", parts[0]) && parts.Length == 2) {
+                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2) {
                     lengthIndex = 2;
-                    if (StringUtil2.my("224", parts[1])) {
+                    if (StringUtil2.EqualsIgnoreCase("224", parts[1])) {
                         algorithm = "HMACSHA224";
-                    } else if (StringUtil2.my("256", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("256", parts[1])) {
                         algorithm = "HMACSHA256";
-                    } else if (StringUtil2.my("384", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("384", parts[1])) {
                         algorithm = "HMACSHA384";
-                    } else if (StringUtil2.my("512", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("512", parts[1])) {
                         algorithm = "HMACSHA512";
                     }
                 }
@@ -726,14 +726,14 @@ namespace CloudStorage {
         private string BuildYBeginHeader(int part, int lineSize, long fileSize, string name) {
             TextBuilder header = new TextBuilder("=ybegin");
             if (part > 0) {
-                header.uz(" part=" + part);
+                header.Append(" part=" + part);
             }
-            header.uz(" line=" + lineSize);
-            header.uz(" size=" + fileSize);
+            header.Append(" line=" + lineSize);
+            header.Append(" size=" + fileSize);
             if (name.Length > 0) {
-                header.uz(" name=" + name);
+                header.Append(" name=" + name);
             }
-            return header.M();
+            return header.GetText();
         }
 
         /// <summary>
@@ -908,7 +908,7 @@ namespace CloudStorage {
                     if (end == -1) {
                         end = line.Length;
                     }
-                    return (int)StringUtil2.VT(StringUtil2.K(line, start + head.Length, end));
+                    return (int)StringUtil2.VT(StringUtil2.Substring(line, start + head.Length, end));
                 } catch (System.Exception) {
                     throw new ApiException(1, "Protocol error. Trailer line contains an invalid " + head + " value.");
                 }
@@ -1020,7 +1020,7 @@ namespace CloudStorage {
                         case 1:
                             this.RequirePrefix(text, "=ybegin ");
                             int nameIndex = text.IndexOf(" name=", System.StringComparison.Ordinal);
-                            fileName = (nameIndex == -1 ? "" : StringUtil2.md(text, nameIndex + 6));
+                            fileName = (nameIndex == -1 ? "" : StringUtil2.SubstringFrom(text, nameIndex + 6));
                             phase = text.IndexOf(" part=", System.StringComparison.Ordinal) != -1 ? 2 : 3;
                             break;
                         case 2:

@@ -138,14 +138,13 @@ namespace CloudStorage {
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
 		/// <summary>The text of the selected JSON value (ItemSyncClient reads ids and URIs with it).</summary>
-		public string GetResponseText() { return I(); }
 		/// <summary>Writes a JSON string property.</summary>
 		public Task i(string name, string value) {
 			RequestJson.String(name, value);
 			return Task.FromResult(0);
 		}
 		/// <summary>The value at the selected JSON path.</summary>
-		public string I() { return ResponseJson.GetXText(); }
+		public string GetResponseText() { return ResponseJson.GetXText(); }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
 		public new void ir(string value) { base.ir(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
@@ -166,23 +165,22 @@ namespace CloudStorage {
 			RequestJson.Boolean(name, value);
 			return Task.FromResult(0);
 		}
-		public string ReadStringValue() { return I(); }
+		public string ReadStringValue() { return GetResponseText(); }
 		public void ResetJsonWriter() { RequestJson.Reset(); }
 		public void ResetRequest() { ResetRequestState(); }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool S() { return StringUtil2.my(I(), "true"); }
+		public new bool S() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
 		public void SelectPath(string path) { ResponseJson.cY(path); }
 		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
 		/// <summary>A body is read for every request but HEAD.</summary>
 		public bool ShouldReadBody() { return GetState() != 3; }
 		public Task StartAsync() { return ConnectAsync(); }
-		public void v(string path) { SelectPath(path); }
 		public Task WriteStringPropertyAsync(string name, object value) { return i(name, value == null ? "" : value.ToString()); }
 		/// <summary>The number value at the selected JSON path.</summary>
 		public long Z() {
 			long value;
-			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
+			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
 		}
 	}
 

@@ -22,7 +22,7 @@ namespace CloudStorage
         if (await this.l("/json/error/code"))
           message.AppendFormat(" [%s]: ", new object[1]
           {
-            (object) this.I()
+            (object) this.GetResponseText()
           });
         else
           message.Append(": ");

@@ -125,23 +125,23 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
-          U((flagB ? ((ClientBase)this).I() : ""));
+          U((flagB ? ((ClientBase)this).GetResponseText() : ""));
 
           flagC = await l("/json/@odata.deltaLink");
 
-          g((flagC ? ((ClientBase)this).I() : ""));
+          g((flagC ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 1:
           flagD = await l("/json/@odata.nextLink");
 
-          cf((flagD ? ((ClientBase)this).I() : ""));
+          cf((flagD ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 2:
           flagE = await l("/json/@odata.nextLink");
 
-          cU((flagE ? ((ClientBase)this).I() : ""));
+          cU((flagE ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
       }
@@ -159,7 +159,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       SessionInfo item;
 
       requestBuilder = new TextBuffer2();
-      v("/json/value");
+      SelectPath("/json/value");
       count = ((ClientBase)this).C();
       // Elements are addressed with 1-based indexes, from 1 through the count read from
       // /json/value.
@@ -179,29 +179,29 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       if(await t(itemId, "/quota/deleted"))
       { target.x(Z()); }
       if(await t(itemId, "/description"))
-      { target.I(((ClientBase)this).I()); }
+      { target.I(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/id"))
-      { target.M(((ClientBase)this).I()); }
+      { target.M(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/name"))
-      { target.H(((ClientBase)this).I()); }
+      { target.H(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/owner/user/id"))
-      { target.C(((ClientBase)this).I()); }
+      { target.C(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/owner/user/displayName"))
-      { target.K(((ClientBase)this).I()); }
+      { target.K(((ClientBase)this).GetResponseText()); }
       // Group owner values are written to the same fields as user owner values, so when both are
       // present the group values are kept.
       if(await t(itemId, "/owner/group/id"))
-      { target.C(((ClientBase)this).I()); }
+      { target.C(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/owner/group/displayName"))
-      { target.K(((ClientBase)this).I()); }
+      { target.K(((ClientBase)this).GetResponseText()); }
       if(await t(itemId, "/quota/remaining"))
       { target.a(Z()); }
       if(await t(itemId, "/quota/state"))
-      { target.p(cI(((ClientBase)this).I())); }
+      { target.p(cI(((ClientBase)this).GetResponseText())); }
       if(await t(itemId, "/quota/total"))
       { target.T(Z()); }
       if(await t(itemId, "/driveType"))
-      { target.n(cO(((ClientBase)this).I())); }
+      { target.n(cO(((ClientBase)this).GetResponseText())); }
       if(await t(itemId, "/quota/used"))
       { target.S(Z()); }
     }
@@ -215,7 +215,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       ItemSink item;
 
       requestBuilder = new TextBuffer2();
-      v("/json/value");
+      SelectPath("/json/value");
       count = ((ClientBase)this).C();
       for(index = 1;index<=count;index++)
       {

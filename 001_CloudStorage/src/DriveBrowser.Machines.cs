@@ -112,22 +112,22 @@ namespace CloudStorage {
 					case 1:
 						hasCreatedTime = found;
 						if (hasCreatedTime)
-							Sink.b(((ClientBase)Owner).I());
+							Sink.b(((ClientBase)Owner).GetResponseText());
 						break;
 					case 2:
 						hasFolder = found;
 						if (hasFolder)
-							Sink.T(((ClientBase)Owner).I());
+							Sink.T(((ClientBase)Owner).GetResponseText());
 						break;
 					case 3:
 						hasCrc32 = found;
 						if (hasCrc32)
-							Sink.l(((ClientBase)Owner).I());
+							Sink.l(((ClientBase)Owner).GetResponseText());
 						break;
 					case 4:
 						hasCreated = found;
 						if (hasCreated)
-							Sink.r(((ClientBase)Owner).I());
+							Sink.r(((ClientBase)Owner).GetResponseText());
 						// Step 5 writes through this saved reference and then clears it, so step 4
 						// must always run before step 5.
 						sharedItem = Sink;
@@ -140,42 +140,42 @@ namespace CloudStorage {
 					case 6:
 						hasChildren = found;
 						if (hasChildren)
-							Sink.I(((ClientBase)Owner).I());
+							Sink.I(((ClientBase)Owner).GetResponseText());
 						break;
 					case 7:
 						hasDeleted = found;
 						if (hasDeleted)
-							Sink.a(((ClientBase)Owner).I());
+							Sink.a(((ClientBase)Owner).GetResponseText());
 						break;
 					case 8:
 						hasETag = found;
 						if (hasETag)
-							Sink.x(((ClientBase)Owner).I());
+							Sink.x(((ClientBase)Owner).GetResponseText());
 						break;
 					case 9:
 						hasId = found;
 						if (hasId)
-							Sink.H(((ClientBase)Owner).I());
+							Sink.H(((ClientBase)Owner).GetResponseText());
 						break;
 					case 10:
 						hasMimeType = found;
 						if (hasMimeType)
-							Sink.K(((ClientBase)Owner).I());
+							Sink.K(((ClientBase)Owner).GetResponseText());
 						break;
 					case 11:
 						hasLastModified = found;
 						if (hasLastModified)
-							Sink.Y(((ClientBase)Owner).I());
+							Sink.Y(((ClientBase)Owner).GetResponseText());
 						break;
 					case 12:
 						hasDescription = found;
 						if (hasDescription)
-							Sink.J(((ClientBase)Owner).I());
+							Sink.J(((ClientBase)Owner).GetResponseText());
 						break;
 					case 13:
 						hasId2 = found;
 						if (hasId2)
-							Sink.S(((ClientBase)Owner).I());
+							Sink.S(((ClientBase)Owner).GetResponseText());
 						// Clears the combined path before step 14, so an item without a parent
 						// path ends up with an empty value and never keeps one left over from an
 						// earlier item.
@@ -185,7 +185,7 @@ namespace CloudStorage {
 						hasParentPath = found;
 						if (hasParentPath)
 						{
-							pathBuilder.Set(((ClientBase)Owner).I());
+							pathBuilder.Set(((ClientBase)Owner).GetResponseText());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
 							Sink.Z(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
@@ -202,12 +202,12 @@ namespace CloudStorage {
 					case 15:
 						hasParent = found;
 						if (hasParent)
-							Sink.NN(((ClientBase)Owner).I());
+							Sink.NN(((ClientBase)Owner).GetResponseText());
 						break;
 					case 16:
 						hasDrive = found;
 						if (hasDrive)
-							Sink.Nb(((ClientBase)Owner).I());
+							Sink.Nb(((ClientBase)Owner).GetResponseText());
 						break;
 					case 17:
 						hasSize = found;
@@ -226,7 +226,7 @@ namespace CloudStorage {
 					case 19:
 						hasCreated2 = found;
 						if (hasCreated2)
-							Sink.Nl(((ClientBase)Owner).I());
+							Sink.Nl(((ClientBase)Owner).GetResponseText());
 						break;
 				}
 			}
@@ -425,8 +425,8 @@ namespace CloudStorage {
 				// back into Buffer.
 				Owner.jR("$select", "id");
 				await Owner.T(pathBuilder.GetText(), 1, "");
-				Owner.v("/json/id");
-				Buffer.Set(((ClientBase)Owner).I());
+				Owner.SelectPath("/json/id");
+				Buffer.Set(((ClientBase)Owner).GetResponseText());
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)

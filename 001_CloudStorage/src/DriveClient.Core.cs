@@ -679,8 +679,8 @@ namespace CloudStorage {
                         State = state = -1;
                     }
                     awaiter.GetResult();
-                    ((ClientBase)Client).v("/json/id");
-                    result = ((ClientBase)Client).I();
+                    ((ClientBase)Client).SelectPath("/json/id");
+                    result = ((ClientBase)Client).GetResponseText();
                 } catch (System.Exception ex) {
                     State = -2;
                     permission = null;

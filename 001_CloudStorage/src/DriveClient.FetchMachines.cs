@@ -63,25 +63,25 @@ namespace CloudStorage{
 								break;
 							case 1:
 								hasDisplayName = found;
-								if (hasDisplayName) { permissionRecord.SetCaption(((ClientBase)client).I()); }
+								if (hasDisplayName) { permissionRecord.SetCaption(((ClientBase)client).GetResponseText()); }
 								break;
 							case 2:
 								hasPhotoLink = found;
-								if (hasPhotoLink) { permissionRecord.SetFooter(((ClientBase)client).I()); }
+								if (hasPhotoLink) { permissionRecord.SetFooter(((ClientBase)client).GetResponseText()); }
 								break;
 							case 3:
 								isDeleted = found;
-								if (isDeleted) { permissionRecord.SetNotes(((ClientBase)client).I()); }
+								if (isDeleted) { permissionRecord.SetNotes(((ClientBase)client).GetResponseText()); }
 								break;
 							case 4:
 								isEditable = found;
 								// The role text is converted through GetRoleLevel before it is
 								// stored.
-								if (isEditable) { permissionRecord.SetWidth(client.GetRoleLevel(((ClientBase)client).I())); }
+								if (isEditable) { permissionRecord.SetWidth(client.GetRoleLevel(((ClientBase)client).GetResponseText())); }
 								break;
 							case 5:
 								isDomainMember = found;
-								if (isDomainMember) { permissionRecord.SetHeight(client.GetPermissionTypeLevel(((ClientBase)client).I())); }
+								if (isDomainMember) { permissionRecord.SetHeight(client.GetPermissionTypeLevel(((ClientBase)client).GetResponseText())); }
 								break;
 						}
 					}
@@ -126,7 +126,7 @@ namespace CloudStorage{
 					{
 						Query = new TextBuffer2();
 						Query.Set("/json/revisions");
-						((ClientBase)Owner).v(Query.GetText());
+						((ClientBase)Owner).SelectPath(Query.GetText());
 						// The count is read once, so items appended later are not visited; a count
 						// of zero stores nothing and raises no event.
 						RevisionCount = ((ClientBase)Owner).C();
@@ -245,23 +245,23 @@ namespace CloudStorage{
 						{
 							case 0:
 								HasId = found;
-								if (HasId) { Target.SetToken(((ClientBase)Owner).I()); }
+								if (HasId) { Target.SetToken(((ClientBase)Owner).GetResponseText()); }
 								break;
 							case 1:
 								HasMimeType = found;
-								if (HasMimeType) { Target.SetSecret(((ClientBase)Owner).I()); }
+								if (HasMimeType) { Target.SetSecret(((ClientBase)Owner).GetResponseText()); }
 								break;
 							case 2:
 								HasModifiedTime = found;
-								if (HasModifiedTime) { Target.SetRegion(((ClientBase)Owner).I()); }
+								if (HasModifiedTime) { Target.SetRegion(((ClientBase)Owner).GetResponseText()); }
 								break;
 							case 3:
 								HasOriginalFilename = found;
-								if (HasOriginalFilename) { Target.SetPrefix(((ClientBase)Owner).I()); }
+								if (HasOriginalFilename) { Target.SetPrefix(((ClientBase)Owner).GetResponseText()); }
 								break;
 							case 4:
 								HasMd5Checksum = found;
-								if (HasMd5Checksum) { Target.SetKey(((ClientBase)Owner).I()); }
+								if (HasMd5Checksum) { Target.SetKey(((ClientBase)Owner).GetResponseText()); }
 								break;
 							case 5:
 								HasSize = found;
@@ -307,7 +307,7 @@ namespace CloudStorage{
 					{
 						Query = new TextBuffer2();
 						Query.Set("/json/files");
-						((ClientBase)Owner).v(Query.GetText());
+						((ClientBase)Owner).SelectPath(Query.GetText());
 						FileCount = ((ClientBase)Owner).C();
 						Index = 0;
 					}

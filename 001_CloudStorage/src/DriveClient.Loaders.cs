@@ -46,11 +46,11 @@ namespace CloudStorage
 			// (last page); the two branches store whichever came back.
 			if (await l("/json/nextPageToken"))
 			{
-				g(I());
+				g(GetResponseText());
 			}
 			else if (await l("/json/newStartPageToken"))
 			{
-				SendRequest(I());
+				SendRequest(GetResponseText());
 			}
 		}
 
@@ -73,15 +73,15 @@ namespace CloudStorage
 			}
 			if (await l("/json/user/emailAddress"))
 			{
-				ecq.a(I());
+				ecq.a(GetResponseText());
 			}
 			if (await l("/json/user/displayName"))
 			{
-				ecq.q(I());
+				ecq.q(GetResponseText());
 			}
 			if (await l("/json/user/permissionId"))
 			{
-				ecq.l(I());
+				ecq.l(GetResponseText());
 			}
 			if (await l("/json/storageQuota/limit"))
 			{
@@ -296,8 +296,8 @@ namespace CloudStorage
 			await SendRequest(changesServiceURL.GetText(), 1, "");
 
 			// Unlike the list call, the token is read without checking it is present.
-			base.v("/json/startPageToken");
-			SendRequest(I());
+			base.SelectPath("/json/startPageToken");
+			SendRequest(GetResponseText());
 		}
 	}
 }

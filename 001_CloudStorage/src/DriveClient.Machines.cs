@@ -1681,7 +1681,7 @@ namespace CloudStorage {
 				DriveClient c = client;
 				string path = "/json/changes";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
 					await c.ApplyFileInfoAsync(path + "/[" + index + "]", change);
@@ -1779,7 +1779,7 @@ namespace CloudStorage {
 				DriveClient c = client;
 				string path = "/json/permissions";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);

@@ -99,7 +99,7 @@ namespace CloudStorage {
 		// The answer.
 		private Task<bool> JsonPathExists(string path) { return l(path); }
 		private Task<bool> HasJsonValue(string path, string suffix) { return t(path, suffix); }
-		private string GetSelectedText() { return I(); }
+		private string GetSelectedText() { return GetResponseText(); }
 		private bool ReadBoolValue() { return v(); }
 		private bool HasResponseContent() { return responseTarget.Length() > 0; }
 		private void GetResponseText(TextBuffer2 output) { output.Set(responseTarget.GetText()); }
@@ -158,8 +158,8 @@ namespace CloudStorage {
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
 			if (!ResponseJson.cU(path)) return "";
-			v(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : I();
+			SelectPath(path);
+			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
 		}
 
 		/// <summary>The JSON body writer of the Drive calls (metadata of an upload, trashed flag).</summary>

@@ -10,44 +10,44 @@ namespace CloudStorage {
 		      record.SetReady(!v());
 		    }
 		    if (await t(path, "/createdTime")) {
-		      record.SetUrl(I());
+		      record.SetUrl(GetResponseText());
 		    }
 		    if (await t(path, "/description")) {
-		      record.SetMethod(I());
+		      record.SetMethod(GetResponseText());
 		    }
 		    if (await t(path, "/fullFileExtension")) {
-		      record.SetHeader(I());
+		      record.SetHeader(GetResponseText());
 		    }
 		    if (await t(path, "/iconLink")) {
-		      record.SetBody(I());
+		      record.SetBody(GetResponseText());
 		    }
 		    if (await t(path, "/id")) {
-		      record.SetToken(I());
+		      record.SetToken(GetResponseText());
 		    }
 		    if (await t(path, "/md5Checksum")) {
-		      record.SetKey(I());
+		      record.SetKey(GetResponseText());
 		    }
 		    if (await t(path, "/mimeType")) {
-		      record.SetSecret(I());
+		      record.SetSecret(GetResponseText());
 		      // The MIME type is compared with the Drive folder type; a result of 0 (a match)
 		      // stores 1, and anything else stores 0.
 		      record.SetRetryCount(CompareNames(record.e(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
 		    }
 		    if (await t(path, "/modifiedTime")) {
-		      record.SetRegion(I());
+		      record.SetRegion(GetResponseText());
 		    }
 		    if (await t(path, "/name")) {
-		      record.SetBucket(I());
+		      record.SetBucket(GetResponseText());
 		    }
 		    if (await t(path, "/originalFilename")) {
-		      record.SetPrefix(I());
+		      record.SetPrefix(GetResponseText());
 		    }
 		    // Path positions start at 1, so only the first owner is read.
 		    if (await t(path, "/owners/[1]/displayName")) {
-		      record.SetSuffix(I());
+		      record.SetSuffix(GetResponseText());
 		    }
 		    if (await t(path, "/owners/[1]/emailAddress")) {
-		      record.SetLabel(I());
+		      record.SetLabel(GetResponseText());
 		    }
 		    if (await t(path, "/parents")) {
 		      TextBuffer2 parentsPath = new TextBuffer2();
@@ -58,16 +58,16 @@ namespace CloudStorage {
 		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
 		      for (int m = 1; !(m > parentCount); m++) {
 		        X(parentsPath.GetText(), m);
-		        parents.b(I());
+		        parents.b(GetResponseText());
 		      }
 		      I(parents, ",", parentsPath);
 		      record.SetNote(parentsPath.GetText());
 		    }
 		    if (await t(path, "/driveId")) {
-		      record.SetExtra(I());
+		      record.SetExtra(GetResponseText());
 		    }
 		    if (await t(path, "/resourceKey")) {
-		      record.SetTag(I());
+		      record.SetTag(GetResponseText());
 		    }
 		    if (await t(path, "/size")) {
 		      record.SetPosition(Z());
@@ -82,14 +82,14 @@ namespace CloudStorage {
 		      record.SetCanceled(v());
 		    }
 		    if (await t(path, "/webViewLink")) {
-		      record.SetError(I());
+		      record.SetError(GetResponseText());
 		    }
 		  }
 
 		  async Task LoadSharedDrivesAsync() {
 		    TextBuffer2 drivePath = new TextBuffer2();
 		    drivePath.Set("/json/drives");
-		    v(drivePath.GetText());
+		    SelectPath(drivePath.GetText());
 		    int driveCount = C();
 		    for (int index = 0; index < driveCount; index++) {
 		      var drive = new ChunkStatus();

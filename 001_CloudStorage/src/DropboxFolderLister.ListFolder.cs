@@ -141,7 +141,7 @@ namespace CloudStorage
                         if (pageCursorFound)
                             pageCursorFound = await l("/json/cursor");
                         if (pageCursorFound)
-                            SetPageCursor(I());
+                            SetPageCursor(GetResponseText());
                         else
                             SetPageCursor("");
                         // The reply cursor doubles as the latest-change cursor once the last page
@@ -150,7 +150,7 @@ namespace CloudStorage
                         if (latestCursorFound)
                             latestCursorFound = await l("/json/cursor");
                         if (latestCursorFound)
-                            SetLatestCursor(I());
+                            SetLatestCursor(GetResponseText());
                         else
                             SetLatestCursor("");
                         break;
@@ -159,7 +159,7 @@ namespace CloudStorage
                         if (continueCursorFound)
                             continueCursorFound = await l("/json/cursor");
                         if (continueCursorFound)
-                            SetContinueCursor(I());
+                            SetContinueCursor(GetResponseText());
                         else
                             SetContinueCursor("");
                         break;
@@ -168,7 +168,7 @@ namespace CloudStorage
                         if (searchCursorFound)
                             searchCursorFound = await l("/json/cursor");
                         if (searchCursorFound)
-                            SetSearchCursor(I());
+                            SetSearchCursor(GetResponseText());
                         else
                             SetSearchCursor("");
                         break;

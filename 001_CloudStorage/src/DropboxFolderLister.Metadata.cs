@@ -8,7 +8,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     TextBuffer2 buffer = new TextBuffer2();
     bool isFile = true;
     if (await t(path, "/.tag") != false) {
-      buffer.Set(I());
+      buffer.Set(GetResponseText());
       entry.SetFinished(buffer.EqualsIgnoreCase("deleted"));
       isFile = !buffer.EqualsIgnoreCase("folder");
     }
@@ -16,13 +16,13 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // Attempts records the item type: 0 for a file, 1 for a folder. An entry with no ".tag" is
     // treated as a file.
     entry.SetAttempts(isFile ? 0 : 1);
-    if (await t(path, "/name") != false) entry.SetSuffix(I());
-    if (await t(path, "/path_lower") != false) entry.SetBody(I());
+    if (await t(path, "/name") != false) entry.SetSuffix(GetResponseText());
+    if (await t(path, "/path_lower") != false) entry.SetBody(GetResponseText());
 
     // When U() holds, the remaining fields (id, sharing, dates, size) are not read.
     if (entry.U()) return;
 
-    if (await t(path, "/id") != false) entry.SetFolder(I());
+    if (await t(path, "/id") != false) entry.SetFolder(GetResponseText());
 
     entry.SetIndex(0);
     if (await t(path, "/sharing_info") != false) {
@@ -50,23 +50,23 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       if (flag)
         flag = await t(path, "/sharing_info/shared_folder_id");
       if (flag)
-        entry.SetLink(I());
+        entry.SetLink(GetResponseText());
       if (await t(path, "/sharing_info/parent_shared_folder_id") != false)
-        entry.SetFormat(I());
+        entry.SetFormat(GetResponseText());
     }
 
     if (isFile) {
       if (await t(path, "/client_modified") != false)
-        entry.SetTitle(f(I(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        entry.SetTitle(f(GetResponseText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       if (await t(path, "/export_info/export_as") != false)
-        entry.SetKind(I());
+        entry.SetKind(GetResponseText());
       if (await t(path, "/content_hash") != false)
-        entry.SetDescription(I());
+        entry.SetDescription(GetResponseText());
       if (await t(path, "/server_modified") != false)
-        entry.SetPrefix(f(I(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        entry.SetPrefix(f(GetResponseText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       if (await t(path, "/rev") != false) {
         buffer.Set("rev:");
-        buffer.Append(I());
+        buffer.Append(GetResponseText());
         // Only a non-empty rev is stored: the buffer already holds the four characters of "rev:",
         // so a length of 4 means the revision text was empty.
         if (buffer.Length() > 4)
@@ -95,23 +95,23 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   private async System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo link) {
     if (await t(path, "/.tag") == false)
       throw new ApiException(600, "Cannot parse shared link.");
-    link.SetChunkIndex(CompareNames("file", I()) == 0 ? 0 : 1);
+    link.SetChunkIndex(CompareNames("file", GetResponseText()) == 0 ? 0 : 1);
 
     if (await t(path, "/link_permissions/can_revoke") != false)
       link.SetIsLast(v());
 
     if (await t(path, "/expires") != false)
-      link.SetName(I());
+      link.SetName(GetResponseText());
     if (await t(path, "/id") != false)
-      link.SetHash(I());
+      link.SetHash(GetResponseText());
     if (await t(path, "/name") != false)
-      link.SetMime(I());
+      link.SetMime(GetResponseText());
     if (await t(path, "/path_lower") != false)
-      link.SetChecksum(I());
+      link.SetChecksum(GetResponseText());
     if (await t(path, "/url") != false)
-      link.SetLocation(I());
+      link.SetLocation(GetResponseText());
     if (await t(path, "/link_permissions/resolved_visibility/.tag") != false)
-      link.SetChunkCount(ParseVisibility(I()));
+      link.SetChunkCount(ParseVisibility(GetResponseText()));
   }
 
   private async System.Threading.Tasks.Task NormalizeParentPathAsync(TextBuffer2 source) {

@@ -62,8 +62,8 @@ namespace CloudStorage {
 		private void SetContinueCursor(string value) { continueCursor.Set(value); }
 		private void SetSearchCursor(string value) { searchCursor.Set(value); }
 		private bool ReadBool() { return S(); }
-		private string ReadText() { return I(); }
-		private string GetText() { return I(); }
+		private string ReadText() { return GetResponseText(); }
+		private string GetText() { return GetResponseText(); }
 		private long GetLong() { return Z(); }
 		private int ChildCount() { return C(); }
 		private int Compare(string a, string b) { return CompareNames(a, b); }

@@ -131,7 +131,7 @@ namespace CloudStorage
 			await T(url.GetText(), 2, dud.r());
 			bool hasCursor = await l("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
-			SetLatestCursor(hasCursor ? I() : "");
+			SetLatestCursor(hasCursor ? GetResponseText() : "");
 		}
 
 		private async Task ListResourceAsync(string path)

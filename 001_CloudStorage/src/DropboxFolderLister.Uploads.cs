@@ -54,7 +54,7 @@ namespace CloudStorage
 					// raised as a service error instead of retrying with no cursor.
 					throw new ApiException(600, "Failed to create upload session.");
 				} else {
-					h.Set(I());
+					h.Set(GetResponseText());
 				}
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at
@@ -74,16 +74,16 @@ namespace CloudStorage
 				due.p(error.GetText());
 				await due.LP();
 				due.C("/json/error/.tag");
-				log.Format("Server Error [%s]", I());
+				log.Format("Server Error [%s]", GetResponseText());
 				// A user-facing message is preferred; the error summary is only used when none is
 				// present.
 				bool isUserMessage = await l("/json/user_message");
 				if (isUserMessage) {
-					log.AppendFormat(": %s", I());
+					log.AppendFormat(": %s", GetResponseText());
 				} else {
 					bool hasSummary = await l("/json/error_summary");
 					if (hasSummary) {
-						log.AppendFormat(": %s", I());
+						log.AppendFormat(": %s", GetResponseText());
 						log.Append('.');
 					}
 				}

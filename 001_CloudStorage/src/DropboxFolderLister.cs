@@ -608,8 +608,8 @@ namespace CloudStorage {
             this.state = -1;
           }
           pending.GetResult();
-          ((ClientBase)this.owner).v("/json/metadata/id");
-          result = this.owner.I();
+          ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+          result = this.owner.GetResponseText();
         }
         catch (System.Exception ex)
         {
@@ -694,8 +694,8 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).v("/json/metadata/id");
-        result = this.owner.I();
+        ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+        result = this.owner.GetResponseText();
         return true;
       }
 
@@ -791,8 +791,8 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).v("/json/url");
-        result = this.owner.I();
+        ((ClientBase)this.owner).SelectPath("/json/url");
+        result = this.owner.GetResponseText();
         return true;
       }
 

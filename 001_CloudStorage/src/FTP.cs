@@ -202,7 +202,7 @@ namespace CloudStorage {
             if(CheckRevocation!=0&&ResultCode==HostNameMatcher.iie)Owner.jE("OCSP/CRL check OK.");
             // A non-empty error status is reported through j with code 280. Processing continues
             // after that call, as shown here.
-            if(!StringUtil2.VH(ErrorStatus[0])) {
+            if(!StringUtil2.IsNullOrEmpty(ErrorStatus[0])) {
               Owner.j(280,ErrorStatus[0]);
             }
             // Result 280 stops validation immediately with an ApiException, before the final g or

@@ -163,14 +163,14 @@ namespace CloudStorage
             headers.Add(":authority");
             headers.Add(sender.eb() + ":" + sender.eL());
             var text = await sender.p(method, false);
-            var array = StringUtil2.mf(text, "\r\n");
+            var array = StringUtil2.Split(text, "\r\n");
             for (int index = 0; index < array.Length; index++) {
                 var text2 = array[index];
                 var num2 = text2.IndexOf(":", StringComparison.Ordinal);
                 if (num2 >= 0) {
-                    var text3 = StringUtil2.K(text2, 0, num2).Trim();
-                    var text4 = StringUtil2.md(text2, num2 + 1).Trim();
-                    if (!StringUtil2.my(text3, "Host") && !StringUtil2.my(text3, "Connection")) {
+                    var text3 = StringUtil2.Substring(text2, 0, num2).Trim();
+                    var text4 = StringUtil2.SubstringFrom(text2, num2 + 1).Trim();
+                    if (!StringUtil2.EqualsIgnoreCase(text3, "Host") && !StringUtil2.EqualsIgnoreCase(text3, "Connection")) {
                         headers.Add(text3);
                         headers.Add(text4);
                     }
@@ -583,7 +583,7 @@ namespace CloudStorage
             for (int i = 0; i < headers.Count; i += 2)
             {
                 var name = (string) headers[i];
-                if (StringUtil2.my(name, "content-length"))
+                if (StringUtil2.EqualsIgnoreCase(name, "content-length"))
                 {
                     // A content-length header that appears more than once leaves the last value.
                     // Until one is seen, the value stays at -1, which turns off the byte-count

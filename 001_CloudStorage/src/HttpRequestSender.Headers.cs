@@ -77,74 +77,74 @@ isDefaultPort = fqh == 443;
     TextBuilder header = new TextBuilder();
 if (includeRequestLine)
     {
-header.uz(String.Concat(httpMethod, " "));
+header.Append(String.Concat(httpMethod, " "));
 bool bypassProxy = ProxyData.C(base.ek(), foy, fqh, fox);
-if (fqv.D().Length > 0 && fqv.v(StringUtil2.my(fox, el)) != 3 && !bypassProxy)
+if (fqv.D().Length > 0 && fqv.v(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
     {
-header.uz(String.Concat(fox, "://", foy));
+header.Append(String.Concat(fox, "://", foy));
 if (! isDefaultPort)
     {
-header.uz(String.Concat(":", fqh.ToString()));
+header.Append(String.Concat(":", fqh.ToString()));
     }
     }
     if (frb)
     {
-header.uz(fow);
+header.Append(fow);
 }
 else
     {
-header.uz(foz);
+header.Append(foz);
     }
-    header.uz(String.Concat(" HTTP/", X == null || X.Length == 0 ? fpo : X, "\r\n"));
+    header.Append(String.Concat(" HTTP/", X == null || X.Length == 0 ? fpo : X, "\r\n"));
     }
 // A custom header block starting with "host:" replaces the generated Host line; names under five
 // characters cannot match.
 string hostPrefix = fpm.Length > 4 ? fpm.Substring(0, 5) : "";
-bool hasHostHeader = StringUtil2.my(hostPrefix, "host:");
+bool hasHostHeader = StringUtil2.EqualsIgnoreCase(hostPrefix, "host:");
 if (! hasHostHeader && ! frb)
     {
-header.uz(String.Concat("Host: ", foy));
+header.Append(String.Concat("Host: ", foy));
 if (! isDefaultPort)
     {
-header.uz(String.Concat(":", fqh.ToString()));
+header.Append(String.Concat(":", fqh.ToString()));
     }
-    header.uz("\r\n");
+    header.Append("\r\n");
 }
 if (fpg.Length > 0)
-    header.uz(String.Concat("Authorization: ", fpg, "\r\n"));
+    header.Append(String.Concat("Authorization: ", fpg, "\r\n"));
 if (fqv.a().Length > 0)
-    header.uz(String.Concat("Proxy-Authorization: ", fqv.a(), "\r\n"));
+    header.Append(String.Concat("Proxy-Authorization: ", fqv.a(), "\r\n"));
 if (fph.Length > 0)
-    header.uz(String.Concat("Accept: ", fph, "\r\n"));
+    header.Append(String.Concat("Accept: ", fph, "\r\n"));
 if (foq && fpi.Length > 0)
-    header.uz(String.Concat("Accept-Encoding: ", fpi, "\r\n"));
+    header.Append(String.Concat("Accept-Encoding: ", fpi, "\r\n"));
 if (fpj.Length > 0)
-    header.uz(String.Concat("From: ", fpj, "\r\n"));
+    header.Append(String.Concat("From: ", fpj, "\r\n"));
 if (fpp.Length > 0)
-    header.uz(String.Concat("User-Agent: ", fpp, "\r\n"));
+    header.Append(String.Concat("User-Agent: ", fpp, "\r\n"));
 if (h.Length > 0)
-    header.uz(String.Concat("If-Modified-Since: ", h, "\r\n"));
+    header.Append(String.Concat("If-Modified-Since: ", h, "\r\n"));
 if (fpk.Length > 0)
-    header.uz(String.Concat("Referer: ", fpk, "\r\n"));
+    header.Append(String.Concat("Referer: ", fpk, "\r\n"));
 if (fpl.Length > 0)
-    header.uz(String.Concat("Pragma: ", fpl, "\r\n"));
+    header.Append(String.Concat("Pragma: ", fpl, "\r\n"));
 if (fpo.Equals("1.1") || fpo.Equals("2.0"))
     {
 if (w.Length > 0)
-    header.uz(String.Concat("Range: bytes=", w, "\r\n"));
+    header.Append(String.Concat("Range: bytes=", w, "\r\n"));
 if (! foo && ! fop && fqv.D().Length == 0)
     {
-header.uz("Connection: close\r\n");
+header.Append("Connection: close\r\n");
 }
 }
 else
     if (fpo.Equals("1.0"))
     {
-if (foo) header.uz("Connection: Keep-Alive\r\n");
+if (foo) header.Append("Connection: Keep-Alive\r\n");
 }
 if (eM.Length > 0)
     {
-header.uz("Cookie: ").uz(eM).uz("\r\n");
+header.Append("Cookie: ").Append(eM).Append("\r\n");
 // A one-off cookie string is used for one request only and then cleared.
 eM = "";
 }
@@ -153,12 +153,12 @@ else
     {
 // Stored cookies are joined with "; " into one Cookie header; this branch is skipped when a
 // one-off string was sent.
-header.uz("Cookie: ").uz(iK(0).ToString());
+header.Append("Cookie: ").Append(iK(0).ToString());
 int cookieCount = fqr.Count;
 for (int cookieIndex = 1; cookieIndex < cookieCount; cookieIndex++) {
-header.uz("; ").uz(iK(cookieIndex).ToString());
+header.Append("; ").Append(iK(cookieIndex).ToString());
 }
-header.uz("\r\n");
+header.Append("\r\n");
 }
 Lg(header);
 bool hasBody = (fqk != null && fqk.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
@@ -170,36 +170,36 @@ if (foi != 1 && foi != 3 && foi != 6)
 if (Y())
     {
 if (fql.Length > 0)
-    header.uz(String.Concat("Content-Type: ", fql, "\r\n"));
+    header.Append(String.Concat("Content-Type: ", fql, "\r\n"));
 if (! fos)
     {
 if (!fra.J())
     {
-header.uz(String.Concat("Content-Length: ", (fqk.Length + D()).ToString(), "\r\n"));
+header.Append(String.Concat("Content-Length: ", (fqk.Length + D()).ToString(), "\r\n"));
 }
 else
     {
-header.uz("Content-encoding: gzip\r\n");
+header.Append("Content-encoding: gzip\r\n");
 // With gzip the Content-Length is the compressed size, not fqk.Length plus D().
 int compressedLength = await eQ();
-header.uz(String.Concat("Content-Length: ", compressedLength.ToString(), "\r\n"));
+header.Append(String.Concat("Content-Length: ", compressedLength.ToString(), "\r\n"));
 }
 }
 else
     {
-header.uz("Transfer-Encoding: chunked\r\n");
+header.Append("Transfer-Encoding: chunked\r\n");
 }
 }
 else
     {
-header.uz("Content-Length: 0\r\n"); // the protocol requires this header for some methods, but not all (i.e. when there is a content-type). some components can use GET or POST for the same resource, this just assumes the one that takes a body always does.
+header.Append("Content-Length: 0\r\n"); // the protocol requires this header for some methods, but not all (i.e. when there is a content-type). some components can use GET or POST for the same resource, this just assumes the one that takes a body always does.
 }
     }
 }
 if (fpm.Length > 0)
-    header.uz(fpm);
-header.uz("\r\n");
-return header.M();
+    header.Append(fpm);
+header.Append("\r\n");
+return header.GetText();
 }
 
 public async Task<ObjectList2>  I(String httpMethod)
@@ -231,7 +231,7 @@ c = await Ln(httpMethod);
 // HTTP/2 takes its headers from the HTTP/1 text built without the request line, so both forms stay
 // in step.
 string headerText = await p(httpMethod, false);
-string[] headerLines = StringUtil2.mf(headerText, "\r\n");
+string[] headerLines = StringUtil2.Split(headerText, "\r\n");
 for (int lineIndex = 0; lineIndex < headerLines.Length; lineIndex  +=  1) {
 String line = headerLines[lineIndex];
 int colonIndex = line.IndexOf(":", System.StringComparison.Ordinal);
@@ -240,7 +240,7 @@ if (colonIndex >= 0)
 string headerName = line.Substring(0, colonIndex).Trim();
 string headerValue = line.Substring(colonIndex + 1).Trim();
 // Host is dropped because :authority carries it.
-if (! StringUtil2.my(headerName, "Host"))
+if (! StringUtil2.EqualsIgnoreCase(headerName, "Host"))
     {
 headers.Add((object)headerName);
 headers.Add((object)headerValue);

@@ -299,13 +299,13 @@ namespace CloudStorage {
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
 		protected internal bool Y() {
-			return fqk.Length > 0 || ggq != null || !StringUtil2.VH(base.k);
+			return fqk.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
 		}
 
 		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
 		private long D() {
 			if (ggq != null) return ggq.uB();
-			if (!StringUtil2.VH(base.k)) {
+			if (!StringUtil2.IsNullOrEmpty(base.k)) {
 				try {
 					return new System.IO.FileInfo(base.k).Length;
 				} catch (IOException) {

@@ -117,7 +117,7 @@ namespace CloudStorage
 					 return this.em() ?? "";
 				}
 				// The flag is set only when the value matches "On" according to StringUtil2.my.
-				this.Lz(StringUtil2.my(v.GetValue(), "On"));
+				this.Lz(StringUtil2.EqualsIgnoreCase(v.GetValue(), "On"));
 				return "";
 			}
 			else if (v.Matches("SentHeaders") && v.IsQuery())
@@ -425,7 +425,7 @@ namespace CloudStorage
 			{
 				// Only a write whose value matches "kerberos" goes to tS. Reads and all other
 				// values go to tV.
-				if (!v.IsQuery() && StringUtil2.my(v.GetValue(), "kerberos"))
+				if (!v.IsQuery() && StringUtil2.EqualsIgnoreCase(v.GetValue(), "kerberos"))
 				{
 					return await this.tS();
 				}

@@ -55,7 +55,7 @@ namespace CloudStorage
 					}
 					this.ggq = null;
 				}
-				string message = "HTTP protocol error. " + StringUtil2.md(this.Cookies, this.Cookies.IndexOf(' ') + 1) + ".";
+				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.Cookies, this.Cookies.IndexOf(' ') + 1) + ".";
 				// 407 gets its own code 157 so proxy failures can be told apart.
 				if (statusCode.Equals("407"))
 					throw new ApiException(157, "Proxy error: " + message);
@@ -166,7 +166,7 @@ namespace CloudStorage
 						this.boundary = value;
 						this.ParseAuthHeader(this.boundary);
 					}
-					else if (this.isHeadRequest && this.ggt == 5 && StringUtil2.VH(this.boundary) && loweredValue.IndexOf("ntlm", StringComparison.Ordinal) > -1)
+					else if (this.isHeadRequest && this.ggt == 5 && StringUtil2.IsNullOrEmpty(this.boundary) && loweredValue.IndexOf("ntlm", StringComparison.Ordinal) > -1)
 					{
 						this.boundary = value;
 						// In case we're mid-negotiate, clear the pending "Negotiate ..." authorization header.
@@ -233,7 +233,7 @@ namespace CloudStorage
 			}
 			else if (name.StartsWith("transfer-encoding", StringComparison.Ordinal))
 			{
-				if (StringUtil2.my(value.Trim(), "chunked"))
+				if (StringUtil2.EqualsIgnoreCase(value.Trim(), "chunked"))
 					this.ResponseSize = 2;
 			}
 			else if (name.StartsWith("content-type", StringComparison.Ordinal))
@@ -243,7 +243,7 @@ namespace CloudStorage
 				// charset=utf-8".
 				if (end == -1)
 					end = value.Length;
-				this.contentType = StringUtil2.K(value, 0, end);
+				this.contentType = StringUtil2.Substring(value, 0, end);
 			}
 			else if (name.StartsWith("set-cookie", StringComparison.Ordinal))
 			{
@@ -390,7 +390,7 @@ namespace CloudStorage
 								MetadataEntry entry = HeaderParser.p(this.ExtraHeaders, "Proxy-Connection");
 								// Written whether or not a restart happened: true only when the
 								// response carries Proxy-Connection: close.
-								closeConnection[0] = entry != null && StringUtil2.my(entry.p(), "close");
+								closeConnection[0] = entry != null && StringUtil2.EqualsIgnoreCase(entry.p(), "close");
 							}
 							else
 							{
@@ -479,7 +479,7 @@ namespace CloudStorage
 				this.referrer = pathResult[0];
 				bool reconnected = false;
 				// See if we need to disconnect because of remote server change.
-				if (!(StringUtil2.my(this.host, hostResult[0]) && StringUtil2.my(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
+				if (!(StringUtil2.EqualsIgnoreCase(this.host, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
 				{
 					AsyncHelper.J(this.f(false, false));
 					reconnected = true;
@@ -514,10 +514,10 @@ namespace CloudStorage
 					// Expired cookies are removed only when a direct SetUrl changes port or
 					// serverHost. Recorded challenges are cleared on any such change, redirect or
 					// not.
-					if (this.port != previousPort || !StringUtil2.my(this.serverHost, previousServerHost))
+					if (this.port != previousPort || !StringUtil2.EqualsIgnoreCase(this.serverHost, previousServerHost))
 						this.RemoveExpiredCookies();
 				}
-				if (this.port != previousPort || !StringUtil2.my(this.serverHost, previousServerHost))
+				if (this.port != previousPort || !StringUtil2.EqualsIgnoreCase(this.serverHost, previousServerHost))
 				{
 					this.proxyAuthenticate = (this.boundary = (this.certificatePassword = ""));
 				}
@@ -716,7 +716,7 @@ namespace CloudStorage
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
 						string servicePrincipal = this.ProxySettings.T();
 						// Without a configured principal, "HTTP/" followed by serverHost is used.
-						if (StringUtil2.VH(servicePrincipal))
+						if (StringUtil2.IsNullOrEmpty(servicePrincipal))
 							servicePrincipal = "HTTP/" + this.serverHost;
 						this.ProxySettings.k = "Negotiate " + this.D("Negotiate", this.ProxySettings.o(), this.ProxySettings.q(), servicePrincipal, this.certificatePassword);
 						this.LogVerbose(base.S(), "ProxyRequest");
@@ -725,7 +725,7 @@ namespace CloudStorage
 			}
 			// scheme stays empty when no case built a header, so these lines log only real
 			// attempts, with password and header masked.
-			if (!StringUtil2.VH(scheme))
+			if (!StringUtil2.IsNullOrEmpty(scheme))
 			{
 				this.LogVerbose("Proxy Authorization: " + this.MaskPassword(this.ProxySettings.k), "Info");
 				string message = "Authenticating to Proxy: Server '" + this.ProxySettings.D() + "' on port " + this.ProxySettings.l().ToString() + " with AuthScheme " + scheme + ". User:'" + this.ProxySettings.o() + "', Password:'" + this.MaskPassword(this.ProxySettings.q()) + "'";
@@ -750,7 +750,7 @@ namespace CloudStorage
 
 		public virtual void SetReferer(string value)
 		{
-			this.referer = StringUtil2.r(value);
+			this.referer = StringUtil2.Normalize(value);
 		}
 
 		public virtual string GetAcceptHeader()
@@ -760,12 +760,12 @@ namespace CloudStorage
 
 		public virtual void SetAcceptHeader(string value)
 		{
-			this.acceptHeader = StringUtil2.r(value);
+			this.acceptHeader = StringUtil2.Normalize(value);
 		}
 
 		public virtual void SetAuthorization(string value)
 		{
-			this.authorization = StringUtil2.r(value);
+			this.authorization = StringUtil2.Normalize(value);
 			// Any explicit authorization forces ggt to 2 unless it is already 2 or 6.
 			if (this.ggt != 2 && this.ggt != 6)
 				this.ggt = 2;
@@ -850,7 +850,7 @@ namespace CloudStorage
 
 		public void ValidateHttpVersion(string version)
 		{
-			if (StringUtil2.VH(version) || (!"1.0".Equals(version) && !"1.1".Equals(version) && !"2.0".Equals(version) && !"3.0".Equals(version)))
+			if (StringUtil2.IsNullOrEmpty(version) || (!"1.0".Equals(version) && !"1.1".Equals(version) && !"2.0".Equals(version) && !"3.0".Equals(version)))
 				throw new ApiException(202, "Invalid HTTP version. Please use a supported HTTP version (1.0, 1.1, 2.0, 3.0).");
 		}
 
@@ -916,7 +916,7 @@ namespace CloudStorage
 
 		public void SetEncoding(string value)
 		{
-			this.encoding = StringUtil2.r(value);
+			this.encoding = StringUtil2.Normalize(value);
 		}
 
 		public byte[] GetRawBody()

@@ -12,7 +12,7 @@ namespace CloudStorage
       {
         string HeaderName = (string)((ObjectList2)Input)[0];
         string HeaderValue = (string)((ObjectList2)Input)[1];
-        byte[] HeaderBytes = StringUtil2.Vf(HeaderName + ":" + HeaderValue);
+        byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
         fqs.l(HeaderBytes).J(CharsetHolder.awe);
         if (frn >= 3) { pJ(StringUtil2.Vm(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
@@ -273,7 +273,7 @@ namespace CloudStorage
                   // ';' is passed to S unchanged.
                   if (Retries > 0)
                   {
-                    ChunkLine = StringUtil2.K(ChunkLine, 0, Retries);
+                    ChunkLine = StringUtil2.Substring(ChunkLine, 0, Retries);
                   }
                   fom = S(ChunkLine, 16);
                   // A zero size switches to state 4. There, each non-empty line is handled as a

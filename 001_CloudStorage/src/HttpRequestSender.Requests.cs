@@ -30,7 +30,7 @@ namespace CloudStorage
 				{
 					IAuthMethod body = ggq;
 					bool shouldDispose = ((ChatSession)this).X;
-					if (body == null && !StringUtil2.VH(((FormUploader)this).k))
+					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
 					{
 						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));
 						shouldDispose = true;
@@ -101,7 +101,7 @@ namespace CloudStorage
 						string[] schemes = new string[] { fpf };
 						string[] queries = new string[] { acceptHeader };
 						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
-						isRedirect = StringUtil2.my(fox, originalHosts[0]);
+						isRedirect = StringUtil2.EqualsIgnoreCase(fox, originalHosts[0]);
 						break;
 					default:
 						isRedirect = false;
@@ -262,7 +262,7 @@ namespace CloudStorage
 					if (connectionClose)
 					{
 						MetadataEntry connectionHeader = HeaderParser.p(fqz, "Connection");
-						connectionClose = connectionHeader == null || !StringUtil2.my(connectionHeader.p(), "close");
+						connectionClose = connectionHeader == null || !StringUtil2.EqualsIgnoreCase(connectionHeader.p(), "close");
 					}
 					bool[] flags = new bool[] { !connectionClose };
 					redirected = false;
@@ -387,17 +387,17 @@ namespace CloudStorage
 						string spn = ((ChatSession)this).eG();
 						// Falls back to "HTTP/" plus foy when eG gives no SPN.
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
-						if (frk || !StringUtil2.VH(frl.S()))
+						if (frk || !StringUtil2.IsNullOrEmpty(frl.S()))
 						{
 							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
 							// an e value.
-							if (StringUtil2.VH(frl.S()) && StringUtil2.VH(frl.e()))
+							if (StringUtil2.IsNullOrEmpty(frl.S()) && StringUtil2.IsNullOrEmpty(frl.e()))
 							{
 								frl.C(acceptHeader);
 							}
 							frl.x(spn);
 							frl.p(fpf);
-							if (!StringUtil2.VH(bjj))
+							if (!StringUtil2.IsNullOrEmpty(bjj))
 							{
 								frl.b(bjj);
 							}

@@ -318,7 +318,7 @@ namespace CloudStorage
 				pp("Transfer Complete", "Info");
 				iT("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
 				// pendingError is raised only when VH accepts the status line.
-				if (pendingError != null && StringUtil2.VH(fpn))
+				if (pendingError != null && StringUtil2.IsNullOrEmpty(fpn))
 				{
 					throw new ApiException(pendingError);
 				}

@@ -281,7 +281,7 @@ internal partial class HttpRequestSender : FormUploader
             if (((ChatSession)owner).b().Length > 0)
             {
                 owner.pp("Received ALPN: " + ((ChatSession)owner).b(), "Info");
-                protocols = StringUtil2.mf(((ChatSession)owner).b(), ",");
+                protocols = StringUtil2.Split(((ChatSession)owner).b(), ",");
                 index = 0;
                 for (; index < protocols.Length ; index++)
                 {

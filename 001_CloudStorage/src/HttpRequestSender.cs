@@ -336,7 +336,7 @@ namespace CloudStorage {
 			}
 			string proxyHost = this.FindProxyHost(scheme);
 			// While connected, if no https proxy is listed, the http entry is used instead.
-			if (this.isConnected && StringUtil2.VH(proxyHost) && scheme.Equals("https"))
+			if (this.isConnected && StringUtil2.IsNullOrEmpty(proxyHost) && scheme.Equals("https"))
 			{
 				scheme = "http";
 				proxyHost = this.FindProxyHost(scheme);
@@ -392,11 +392,11 @@ namespace CloudStorage {
 				}
 				int colon = entry.LastIndexOf(":",StringComparison.Ordinal);
 				if (((((separator < 0) && (colon > -1)) && !scheme.Equals("socks")))) {
-					return StringUtil2.K(entry,0,colon);
+					return StringUtil2.Substring(entry,0,colon);
 				}
 				if (((((colon > -1) && entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal)))) ||((((colon > 0) && entry.StartsWith((string)((System.Object)(scheme + "://")),StringComparison.Ordinal)))))
 				{
-					return StringUtil2.K(entry,(int)((separator + 1)),colon);
+					return StringUtil2.Substring(entry,(int)((separator + 1)),colon);
 				}
 			}
 			return "";
@@ -422,7 +422,7 @@ namespace CloudStorage {
 				int colon = entry.LastIndexOf(":",StringComparison.Ordinal);
 				if (((colon > -1) && ((!((separator >= 0) || scheme.Equals("socks"))) || entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal))))
 				{
-					return int.Parse(StringUtil2.md(entry,(int)((colon + 1))).Trim());
+					return int.Parse(StringUtil2.SubstringFrom(entry,(int)((colon + 1))).Trim());
 				}
 			}
 			return result;
@@ -450,11 +450,11 @@ namespace CloudStorage {
 			{
 				throw new ApiException(152,"No server specified in URL.");
 			}
-			bool isSslProduct = StringUtil2.my(((CharsetHolder)this).W(),"IPWorksSSL");
+			bool isSslProduct = StringUtil2.EqualsIgnoreCase(((CharsetHolder)this).W(),"IPWorksSSL");
 			// When W() matches the checked string, only HTTPS is allowed; otherwise HTTP or HTTPS.
 			// The value in host is the URL scheme.
-			if( isSslProduct || !StringUtil2.my(host, HttpScheme)) {
-				if (!StringUtil2.my(host, HttpsScheme)) {
+			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(host, HttpScheme)) {
+				if (!StringUtil2.EqualsIgnoreCase(host, HttpsScheme)) {
 					throw new ApiException(153,"Specified URLScheme (" + host + ") is invalid.");
 				}
 			}
@@ -465,7 +465,7 @@ namespace CloudStorage {
 			{
 				TextBuffer2 pacLog = new TextBuffer2();
 				proxyList = ProxyData.W(this.proxyUrl, pacLog);
-				string[] logLines = StringUtil2.mf(pacLog.GetText(),"\r\n");
+				string[] logLines = StringUtil2.Split(pacLog.GetText(),"\r\n");
 				int lineIndex = 0;
 				while (lineIndex < logLines.Length)
 				{
@@ -474,7 +474,7 @@ namespace CloudStorage {
 				}
 				if ((proxyList.Length > 0))
 				{
-					string[] proxyEntries = StringUtil2.mf(proxyList,";");
+					string[] proxyEntries = StringUtil2.Split(proxyList,";");
 					int colon = proxyEntries[0].LastIndexOf(":",StringComparison.Ordinal);
 					this.bgs.q(int.Parse(proxyEntries[0].Substring(((int)(colon + 1)))));
 					if (proxyEntries[0].StartsWith("https://",StringComparison.Ordinal))
@@ -515,7 +515,7 @@ namespace CloudStorage {
 			// The connection goes to the proxy only when a proxy host is set, its type for this
 			// scheme is not 3, and it is not bypassed. Type 3 is handled below through the
 			// firewall. Otherwise the connection goes straight to the server host and port.
-			if (((this.ProxySettings.D().Length > 0) && (this.ProxySettings.v(StringUtil2.my(this.host, HttpsScheme)) != 3 && !bypassProxy)))
+			if (((this.ProxySettings.D().Length > 0) && (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
 			{
 				this.bgs.l(0);
 				this.oA(this.ProxySettings.D());
@@ -528,15 +528,15 @@ namespace CloudStorage {
 				this.oA(this.serverHost);
 				this.ou((int)this.port);
 			}
-			if (!StringUtil2.VH(this.contentDisposition))
+			if (!StringUtil2.IsNullOrEmpty(this.contentDisposition))
 			{
 				this.bgs.T(this.contentDisposition);
 			}
-			if (StringUtil2.my(this.host, HttpScheme))
+			if (StringUtil2.EqualsIgnoreCase(this.host, HttpScheme))
 			{
 				this.JA(3);
 			}
-			else if (StringUtil2.my(this.host, this.HttpsScheme))
+			else if (StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme))
 			{
 				this.JA(1);
 			}
@@ -546,7 +546,7 @@ namespace CloudStorage {
 			}
 			if ((this.ProxySettings.D().Length > 0) && !bypassProxy)
 			{
-				switch (this.ProxySettings.v(StringUtil2.my(this.host, this.HttpsScheme)))
+				switch (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme)))
 				{
 					case 1:
 						this.JA(1);
@@ -622,14 +622,14 @@ namespace CloudStorage {
 		{
 			// Replaces the values of headers whose names match the given
 			// comma separated patterns with asterisks.
-			if (StringUtil2.VH(patternList))
+			if (StringUtil2.IsNullOrEmpty(patternList))
 			{
 				return message;
 			}
 			try
 			{
 				//gather keywords
-				string[] patterns = StringUtil2.x(patternList, ",", true);
+				string[] patterns = StringUtil2.Split(patternList, ",", true);
 				if ((patterns.Length == 0))
 				{
 					return message;
@@ -644,8 +644,8 @@ namespace CloudStorage {
 				// colon, so 17 characters go to statusLine.
 				if ((lineEnd < colon))
 				{
-					statusLine = StringUtil2.K(message, 0, (int)((lineEnd + "\r\n".Length)));
-					headerText = StringUtil2.md(message,(int)(lineEnd + "\r\n".Length));
+					statusLine = StringUtil2.Substring(message, 0, (int)((lineEnd + "\r\n".Length)));
+					headerText = StringUtil2.SubstringFrom(message,(int)(lineEnd + "\r\n".Length));
 				}
 				ObjectList2 headers = new ObjectList2();
 				HeaderParser.v(headers, headerText);
@@ -665,16 +665,16 @@ namespace CloudStorage {
 				}
 				if (!masked) return message;
 				TextBuilder builder = new TextBuilder();
-				builder.uz(statusLine);
+				builder.Append(statusLine);
 				for (int headerIndex = 0; headerIndex < headers.Count; headerIndex++) {
 					MetadataEntry header = (MetadataEntry)headers[headerIndex];
-					builder.uz(header.J());
-					builder.uz(": ");
-					builder.uz(header.p());
-					builder.uz("\r\n");
+					builder.Append(header.J());
+					builder.Append(": ");
+					builder.Append(header.p());
+					builder.Append("\r\n");
 				}
-				builder.uz("\r\n");
-				return builder.M();
+				builder.Append("\r\n");
+				return builder.GetText();
 			}
 			catch (Exception)
 			{
@@ -789,7 +789,7 @@ namespace CloudStorage {
 				// The message starts one character after the first occurrence of the code. For
 				// "HTTP/1.1 404 Not Found": 9 + 3 + 1 = 13, giving "Not Found". Any failure
 				// returns an empty string.
-				return StringUtil2.md(statusLine, statusLine.IndexOf(code, StringComparison.Ordinal) + code.Length + 1);
+				return StringUtil2.SubstringFrom(statusLine, statusLine.IndexOf(code, StringComparison.Ordinal) + code.Length + 1);
 			} catch (Exception) {
 				return "";
 			}

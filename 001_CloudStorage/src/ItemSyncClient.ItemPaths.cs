@@ -13,25 +13,25 @@ namespace CloudStorage {
 		{
 			// Each field is read only when the response has that property, so absent properties
 			// leave the record unchanged.
-			if (await t(ItemId, "CreatorFirstName")) Record.x(I());
-			if (await t(ItemId, "CreatorLastName")) Record.I(I());
-			if (await t(ItemId, "CreationDate")) Record.M(I());
-			if (await t(ItemId, "ItemID")) Record.K(I());
-			if (await t(ItemId, "DisplayName")) Record.a(I());
-			if (await t(ItemId, "Path")) Record.T(I());
-			if (await t(ItemId, "ItemType")) Record.S(py(I()));
+			if (await t(ItemId, "CreatorFirstName")) Record.x(GetResponseText());
+			if (await t(ItemId, "CreatorLastName")) Record.I(GetResponseText());
+			if (await t(ItemId, "CreationDate")) Record.M(GetResponseText());
+			if (await t(ItemId, "ItemID")) Record.K(GetResponseText());
+			if (await t(ItemId, "DisplayName")) Record.a(GetResponseText());
+			if (await t(ItemId, "Path")) Record.T(GetResponseText());
+			if (await t(ItemId, "ItemType")) Record.S(py(GetResponseText()));
 			if (await t(ItemId, "Size")) Record.n(Z());
-			if (await t(ItemId, "ParentID")) Record.p(I());
+			if (await t(ItemId, "ParentID")) Record.p(GetResponseText());
 		}
 
 		public async Task LoadContactPropertiesAsync(string ItemId, ContactFieldSink Record)
 		{
-			if (await t(ItemId, "Id")) Record.e(I());
-			if (await t(ItemId, "FirstName")) Record.K(I());
-			if (await t(ItemId, "LastName")) Record.H(I());
-			if (await t(ItemId, "Company")) Record.v(I());
-			if (await t(ItemId, "Email")) Record.p(I());
-			if (await t(ItemId, "CreatedDate")) Record.r(I());
+			if (await t(ItemId, "Id")) Record.e(GetResponseText());
+			if (await t(ItemId, "FirstName")) Record.K(GetResponseText());
+			if (await t(ItemId, "LastName")) Record.H(GetResponseText());
+			if (await t(ItemId, "Company")) Record.v(GetResponseText());
+			if (await t(ItemId, "Email")) Record.p(GetResponseText());
+			if (await t(ItemId, "CreatedDate")) Record.r(GetResponseText());
 		}
 		
 		#endregion Methods 
@@ -97,11 +97,11 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 
 			// this is the number of items in the result page
-			v("/json/Results");
+			SelectPath("/json/Results");
 			resultCount = C();
 
 			// advance the search offset while partial results remain, otherwise reset it
-			v("/json/PartialResults");
+			SelectPath("/json/PartialResults");
 			// While partial results remain, the skip grows by the page size, e.g. 50 then 100;
 			// otherwise the next search starts from zero.
 			if (v())

@@ -15,23 +15,23 @@ namespace CloudStorage
       // Each field is set only when its lookup succeeds, so an entry missing from the response
       // leaves that field untouched.
       if (await t(itemId, "CreatorFirstName"))
-        item.x(I());
+        item.x(GetResponseText());
       if (await t(itemId, "CreatorLastName"))
-        item.I(I());
+        item.I(GetResponseText());
       if (await t(itemId, "CreationDate"))
-        item.M(I());
+        item.M(GetResponseText());
       if (await t(itemId, "Description"))
-        item.H(I());
+        item.H(GetResponseText());
       if (await t(itemId, "ExpirationDate"))
-        item.C(I());
+        item.C(GetResponseText());
       if (await t(itemId, "id"))
-        item.K(I());
+        item.K(GetResponseText());
       if (await t(itemId, "Name"))
-        item.a(I());
+        item.a(GetResponseText());
       if (await t(itemId, "path"))
-        item.T(I());
+        item.T(GetResponseText());
       if (await t(itemId, "odata.type"))
-        item.S(ParseItemType(I()));
+        item.S(ParseItemType(GetResponseText()));
       if (await t(itemId, "FileSizeBytes"))
         item.n(Z());
 
@@ -42,7 +42,7 @@ namespace CloudStorage
       parentPath.Append("Parent/");
 
       if (await t(parentPath.GetText(), "Id"))
-        item.p(I());
+        item.p(GetResponseText());
     }
 
     /// <summary>
@@ -53,25 +53,25 @@ namespace CloudStorage
     private async Task SaveEntityAsync(string itemId, LinkOptionsData link)
     {
       if (await t(itemId, "Id"))
-        link.n(I());
+        link.n(GetResponseText());
 
       if (await t(itemId, "Uri"))
-        link.XH(I());
+        link.XH(GetResponseText());
 
       if (await t(itemId, "Title"))
-        link.J(I());
+        link.J(GetResponseText());
 
       if (await t(itemId, "ShareType"))
-        link.Z(ParseRequestType(I()));
+        link.Z(ParseRequestType(GetResponseText()));
 
       if (await t(itemId, "ShareAccessLevel"))
-        link.H(ParseAccessLevel(I()));
+        link.H(ParseAccessLevel(GetResponseText()));
 
       if (await t(itemId, "CreationDate"))
-        link.q(I());
+        link.q(GetResponseText());
 
       if (await t(itemId, "ExpirationDate"))
-        link.a(I());
+        link.a(GetResponseText());
 
       if (await t(itemId, "IsViewOnly"))
         link.U(v());

@@ -574,7 +574,7 @@ namespace CloudStorage
 				// formatSettings.l() is false.
 				if (!formatSettings.l() && includeXmlDeclaration)
 				{
-					await writer.M(formatSettings.e(), !StringUtil2.VH(formatSettings.M()), formatSettings.a());
+					await writer.M(formatSettings.e(), !StringUtil2.IsNullOrEmpty(formatSettings.M()), formatSettings.a());
 				}
 				outputStarted = true;
 			}

@@ -8,7 +8,7 @@ namespace CloudStorage {
 			// A failed request is held instead of thrown right away, so that an error body such as
 			// {"error":...} can still be read and reported.
 			try {
-				this.LF(StringUtil2.Vf(RequestUrl));
+				this.LF(StringUtil2.GetBytes(RequestUrl));
 				this.LX("application/x-www-form-urlencoded");
 				this.LW(RequestBody);
 				await this.LY(2);
@@ -46,7 +46,7 @@ namespace CloudStorage {
 				string FieldName = Field.x().ToLower(System.Globalization.CultureInfo.InvariantCulture);
 				if (FieldName.Equals("access_token")) {
 					this.a(Field.I());
-					string[] TokenParts = StringUtil2.mf(this.hdm,".");
+					string[] TokenParts = StringUtil2.Split(this.hdm,".");
 					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
 						// The payload segment is base64url without padding, so it is padded back
 						// to a multiple of 4. A 22-char segment gets "==" and a 23-char one gets
@@ -190,10 +190,10 @@ namespace CloudStorage {
 			}
 			// For provider 1, empty issuer and subject default to P.
 			if (this.JwtServiceProvider == 1) {
-				if (StringUtil2.VH(this.JwtIssuer)) {
+				if (StringUtil2.IsNullOrEmpty(this.JwtIssuer)) {
 					this.JwtIssuer = this.P;
 				}
-				if (StringUtil2.VH(this.JwtSubject)) {
+				if (StringUtil2.IsNullOrEmpty(this.JwtSubject)) {
 					this.JwtSubject = this.P;
 				}
 			}
@@ -208,7 +208,7 @@ namespace CloudStorage {
 				Certificate = null;
 			}
 			OAuthClient.fY(CurrentSegment);
-			this.y = StringUtil2.W(14, CurrentSegment.M());
+			this.y = StringUtil2.W(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
 			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
@@ -222,10 +222,10 @@ namespace CloudStorage {
 			OAuthClient.M("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
 			OAuthClient.M("sub", this.JwtSubject, CurrentSegment);
 			OAuthClient.fY(CurrentSegment);
-			this.y += "." + StringUtil2.W(14, CurrentSegment.M());
+			this.y += "." + StringUtil2.W(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
-			if (!OAuthClient.fD(this.heq) && StringUtil2.my(this.heq, "RS256")) {
+			if (!OAuthClient.fD(this.heq) && StringUtil2.EqualsIgnoreCase(this.heq, "RS256")) {
 				this.y += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.y, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {

@@ -231,7 +231,7 @@ namespace CloudStorage {
 		private void a(string accessToken) { hdm = accessToken ?? ""; }
 		private void T(string refreshToken) { L = refreshToken ?? ""; }
 		private new string S() { return L; }
-		private void n(string tokenType) { hdz = StringUtil2.my((tokenType ?? "").Trim(), "Bearer") ? 0 : 1; }
+		private void n(string tokenType) { hdz = StringUtil2.EqualsIgnoreCase((tokenType ?? "").Trim(), "Bearer") ? 0 : 1; }
 		private void r(string code) { hdn = code ?? ""; }
 		private void Y(string expiresIn) {
 			long seconds;
@@ -306,7 +306,7 @@ namespace CloudStorage {
 		private string fK(string name) {
 			for (int i = 0; i < hdr.Count; i++) {
 				HttpHeader field = (HttpHeader)hdr[i];
-				if (!field.GetFlag() && StringUtil2.my(field.GetName(), name)) return field.GetValue();
+				if (!field.GetFlag() && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return field.GetValue();
 			}
 			return "";
 		}
@@ -317,7 +317,7 @@ namespace CloudStorage {
 		private int Y(string name, bool parameter) {
 			for (int i = 0; i < hdr.Count; i++) {
 				HttpHeader field = (HttpHeader)hdr[i];
-				if (field.GetFlag() == parameter && StringUtil2.my(field.GetName(), name)) return i;
+				if (field.GetFlag() == parameter && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return i;
 			}
 			return -1;
 		}
@@ -338,7 +338,7 @@ namespace CloudStorage {
 
 		// Static helpers.
 		private static bool fD(string value) { return string.IsNullOrEmpty(value); }
-		private static bool U(string a, string b) { return StringUtil2.my(a, b); }
+		private static bool U(string a, string b) { return StringUtil2.EqualsIgnoreCase(a, b); }
 		private static int ParseSeconds(string value) { return int.Parse(value.Trim()); }
 		/// <summary>An AuthorizationURL that the caller sets is used as it is (not built again).</summary>
 		private static bool ParseAuthorizationUrl(string url) { return fD(url); }
@@ -378,19 +378,19 @@ namespace CloudStorage {
 		}
 
 		// The JWT writer.
-		private static void fX(TextBuilder json) { json.uz("{"); }
-		private static void fY(TextBuilder json) { json.uz("}"); }
+		private static void fX(TextBuilder json) { json.Append("{"); }
+		private static void fY(TextBuilder json) { json.Append("}"); }
 		private static void M(string name, string value, TextBuilder json) {
 			AddComma(json);
-			json.uz("\"").uz(name).uz("\":\"").uz((value ?? "").Replace("\\", "\\\\").Replace("\"", "\\\"")).uz("\"");
+			json.Append("\"").Append(name).Append("\":\"").Append((value ?? "").Replace("\\", "\\\\").Replace("\"", "\\\"")).Append("\"");
 		}
 		private static void M(string name, long value, TextBuilder json) {
 			AddComma(json);
-			json.uz("\"").uz(name).uz("\":").uz(value.ToString());
+			json.Append("\"").Append(name).Append("\":").Append(value.ToString());
 		}
 		private static void AddComma(TextBuilder json) {
-			string text = json.M();
-			if (text.Length > 0 && text[text.Length - 1] != '{') json.uz(",");
+			string text = json.GetText();
+			if (text.Length > 0 && text[text.Length - 1] != '{') json.Append(",");
 		}
 		/// <summary>The RS256 signature of the JWT's header and claims, with the certificate's private key.</summary>
 		private static byte[] C(string signingInput, int storeType, string store, string password, string subject) {

@@ -131,7 +131,7 @@ namespace CloudStorage {
               string refreshToken = "";
               string timestamp = "";
               string expiresIn = "";
-              string[] lines = StringUtil2.x(fileText, "\r\n", true);
+              string[] lines = StringUtil2.Split(fileText, "\r\n", true);
               for (int lineIndex = 0; lineIndex < lines.Length; lineIndex++) {
                 string currentLine = lines[lineIndex];
                 // A line ending in "=" gets a trailing space so the split still yields two parts

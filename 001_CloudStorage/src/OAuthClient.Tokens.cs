@@ -66,12 +66,12 @@ internal partial class OAuthClient: HttpRequestSender {
       if (fd()) {
         g("https://oauth.nsoftware.example/oauth");
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
         fQ(redirect);
       }
       else if (!o().Equals("")) {
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
         fQ(redirect);
       }
     }
@@ -93,7 +93,7 @@ internal partial class OAuthClient: HttpRequestSender {
     string header = await fl();
     string token = header;
     // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
-    if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.md(token, "Bearer ".Length);
+    if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.SubstringFrom(token, "Bearer ".Length);
     timestamps[0] = MonotonicClock.v();
     lifetimes[0] = pC();
     #pragma warning disable CS0618 // Type or member is obsolete
@@ -140,7 +140,7 @@ internal partial class OAuthClient: HttpRequestSender {
       if (m == 2) {
 
         await pR();
-        if (StringUtil2.VH(fK("verification_url"))) return fK("verification_uri");
+        if (StringUtil2.IsNullOrEmpty(fK("verification_url"))) return fK("verification_uri");
         return fK("verification_url");
 
       }
@@ -149,7 +149,7 @@ internal partial class OAuthClient: HttpRequestSender {
       // otherwise with '?'.
       buffer.Append(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
       M("client_id", P);
-      if (StringUtil2.VH(heg)) M("response_type", fg(1) ? "token" : "code");
+      if (StringUtil2.IsNullOrEmpty(heg)) M("response_type", fg(1) ? "token" : "code");
       else M("response_type", heg);
       M("redirect_uri", redirectUri);
       M("scope", f);

@@ -25,8 +25,8 @@ namespace CloudStorage
 			pos = request.IndexOf("?", System.StringComparison.Ordinal);
 			if (pos > 0)
 			{
-				path = StringUtil2.K(request, 0, pos);
-				query = StringUtil2.md(request, pos + 1);
+				path = StringUtil2.Substring(request, 0, pos);
+				query = StringUtil2.SubstringFrom(request, pos + 1);
 			}
 			var succeeded = false;
 
@@ -68,7 +68,7 @@ namespace CloudStorage
 					}
 					else if (key.Equals("admin_consent"))
 					{
-						succeeded = StringUtil2.my(value, "true");
+						succeeded = StringUtil2.EqualsIgnoreCase(value, "true");
 						this.hev = succeeded;
 					}
 					else if (key.Equals("error"))
@@ -193,7 +193,7 @@ namespace CloudStorage
 
 			response += "\r\n" + responseBodies[0];
 
-			await this.hdt.SendDataAsync(connectionId, StringUtil2.Vf(response));
+			await this.hdt.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
 			await this.hdt.CloseConnectionAsync(connectionId);
 			if (!isError)
 			{
@@ -243,7 +243,7 @@ namespace CloudStorage
 
 			this.G();
 
-			if (!StringUtil2.VH(sessionName))
+			if (!StringUtil2.IsNullOrEmpty(sessionName))
 				this.SetLocalHost(sessionName);
 
 			this.SetEnabled(true);

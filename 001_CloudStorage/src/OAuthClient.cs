@@ -569,7 +569,7 @@ namespace CloudStorage {
                         apiVersion = this.fj(("serviceApiVersion"));
                         // The first entry whose capability and API version both match wins, and
                         // later entries are not examined.
-                        if ((StringUtil2.my(capability, this.Office365ServiceCapability) == true && StringUtil2.my(apiVersion, this.Office365ServiceApiVersion) == true))
+                        if ((StringUtil2.EqualsIgnoreCase(capability, this.Office365ServiceCapability) == true && StringUtil2.EqualsIgnoreCase(apiVersion, this.Office365ServiceApiVersion) == true))
                         {
                             this.Office365ServiceEndpoint = this.fj(("serviceEndpointUri"));
                             resourceId = this.fj(("serviceResourceId"));

@@ -58,7 +58,7 @@ namespace CloudStorage
                 string number = partIndex.ToString() ?? "";
                 for (; width > number.Length; number = "0" + number) continue;
 
-                name = StringUtil2.K(name, 0, start) + number + StringUtil2.md(name, start + width);
+                name = StringUtil2.Substring(name, 0, start) + number + StringUtil2.SubstringFrom(name, start + width);
                 partIndex++;
             }
 

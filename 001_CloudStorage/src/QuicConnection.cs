@@ -131,7 +131,7 @@ namespace CloudStorage
 
 		public async Task SendStringAsync(long streamId, string text)
 		{
-			if (StringUtil2.VH(text)) return;
+			if (StringUtil2.IsNullOrEmpty(text)) return;
 			byte[] data = awn.o(text);
 			await SendDataAsync(streamId, data, 0, data.Length);
 		}

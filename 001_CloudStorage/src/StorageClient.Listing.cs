@@ -123,7 +123,7 @@ namespace CloudStorage {
             );
           // Stores the next marker when one is present and pJ() is false; otherwise stores an
           // empty string, which ends marker paging.
-          q(HasMoreResult && !pJ() ? ((ClientBase)this).I() : "");
+          q(HasMoreResult && !pJ() ? ((ClientBase)this).GetResponseText() : "");
           break;
         case 1:
           await UpdatePagingAsync(dcr);
@@ -145,23 +145,23 @@ namespace CloudStorage {
     internal async Task LoadUserInfo(IUserInfoSink Sink) {
       bool HasAddress = await l("/json/address");
       if (HasAddress) {
-        Sink.U(((ClientBase)this).I());
+        Sink.U(((ClientBase)this).GetResponseText());
       }
       bool HasCreatedAt = await l("/json/created_at");
       if (HasCreatedAt) {
-        Sink.b(((ClientBase)this).I());
+        Sink.b(((ClientBase)this).GetResponseText());
       }
       bool HasLogin = await l("/json/login");
       if (HasLogin) {
-        Sink.T(((ClientBase)this).I());
+        Sink.T(((ClientBase)this).GetResponseText());
       }
       bool HasEnterpriseId = await l("/json/enterprise/id");
       if (HasEnterpriseId) {
-        Sink.l(((ClientBase)this).I());
+        Sink.l(((ClientBase)this).GetResponseText());
       }
       bool HasId = await l("/json/id");
       if (HasId) {
-        Sink.r(((ClientBase)this).I());
+        Sink.r(((ClientBase)this).GetResponseText());
       }
       bool HasMaxUploadSize = await l("/json/max_upload_size");
       if (HasMaxUploadSize) {
@@ -169,23 +169,23 @@ namespace CloudStorage {
       }
       bool HasModifiedAt = await l("/json/modified_at");
       if (HasModifiedAt) {
-        Sink.I(((ClientBase)this).I());
+        Sink.I(((ClientBase)this).GetResponseText());
       }
       bool HasName = await l("/json/name");
       if (HasName) {
-        Sink.a(((ClientBase)this).I());
+        Sink.a(((ClientBase)this).GetResponseText());
       }
       bool HasPhone = await l("/json/phone");
       if (HasPhone) {
-        Sink.x(((ClientBase)this).I());
+        Sink.x(((ClientBase)this).GetResponseText());
       }
       bool HasRole = await l("/json/role");
       if (HasRole) {
-        Sink.W(GetAdminRole(((ClientBase)this).I()));
+        Sink.W(GetAdminRole(((ClientBase)this).GetResponseText()));
       }
       bool HasStatus = await l("/json/status");
       if (HasStatus) {
-        Sink.H(GetDeleteRestriction(((ClientBase)this).I()));
+        Sink.H(GetDeleteRestriction(((ClientBase)this).GetResponseText()));
       }
       bool HasTags = await l("/json/my_tags");
       if (HasTags) {
@@ -205,7 +205,7 @@ namespace CloudStorage {
     }
     internal async Task LoadEntries(System.String FolderId) {
       TextBuffer2 Request = new TextBuffer2();
-      v("/json/entries");
+      SelectPath("/json/entries");
       int EntryCount = ((ClientBase)this).C();
       int Index;
       // Entries are numbered from 1 in the path.
@@ -216,7 +216,7 @@ namespace CloudStorage {
         Q(Request.GetText(), "/type");
         // Entries of type "web_link" are skipped; all others are read, kept in dcd and reported
         // through an event.
-        if (CompareNames("web_link", ((ClientBase)this).I()) != 0) {
+        if (CompareNames("web_link", ((ClientBase)this).GetResponseText()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
           await ParseResourceAsync(Request.GetText(), Entry);

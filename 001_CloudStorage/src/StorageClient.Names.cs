@@ -55,14 +55,14 @@ namespace CloudStorage {
 		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
 		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
 		private void ResetResponse() { r(); }
-		private string GetNodeValue() { return I(); }
+		private string GetNodeValue() { return GetResponseText(); }
 		private Task<bool> HasNodeAsync(string path) { return l(path); }
 		private Task<bool> HasJsonValueAsync(string path) { return l(path); }
 		/// <summary>True when the value at path is there and is a whole number; it is then selected.</summary>
 		private async Task<bool> HasJsonIntegerAsync(string path) {
 			if (!await l(path)) return false;
 			long number;
-			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
+			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
 		}
 		private int GetJsonInt() { return g(); }
 		private void SelectJsonPath(string path) { SelectPath(path); }

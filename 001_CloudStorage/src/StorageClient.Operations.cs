@@ -48,8 +48,8 @@ private async Task<string> CreateSharedLinkAsync(string resourceId)
 {
 this.ValidateParameter("ResourceId", resourceId, true, true, true);
 await SetFolderAsync(GetLength(resourceId) > 0 ? resourceId : "d:0", false);
-v("/json/shared_link/url");
-return ((ClientBase)this).I();
+SelectPath("/json/shared_link/url");
+return ((ClientBase)this).GetResponseText();
 }
 
 private async Task RemoveMetadataAsync(string resourceId, string scope, string template)
@@ -67,7 +67,7 @@ AppendResourcePath("", fileId, query);
 jR("fields", "expiring_embed_link");
 skipQueryParameters = true;
 await this.T(query.GetText(), 1, "");
-v("/json/expiring_embed_link/url");
+SelectPath("/json/expiring_embed_link/url");
 return W();
 }
 

@@ -11,7 +11,7 @@ namespace CloudStorage {
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			this.Q(prefix, "/type");
-			buffer.Set(base.I());
+			buffer.Set(base.GetResponseText());
 			if (buffer.EqualsIgnoreCase("file_version") || buffer.StartsWith("file"))
 			{
 				item.ps(0);
@@ -26,35 +26,35 @@ namespace CloudStorage {
 			}
 			if (await this.t(prefix, "/content_created_at") && !this.pJ())
 			{
-				item.p(base.I());
+				item.p(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/content_modified_at") && !this.pJ())
 			{
-				item.v(base.I());
+				item.v(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/created_by/login"))
 			{
-				item.a(base.I());
+				item.a(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/created_at") && !this.pJ())
 			{
-				item.q(base.I());
+				item.q(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/description"))
 			{
-				item.l(base.I());
+				item.l(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/etag") && !this.pJ())
 			{
-				item.D(base.I());
+				item.D(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/expires_at") && !this.pJ())
 			{
-				item.U(base.I());
+				item.U(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/sha1"))
 			{
-				item.o(base.I());
+				item.o(base.GetResponseText());
 			}
 			// For a file_version, the raw id goes to py. Otherwise it goes through
 			// BuildResourceId, whose flag depends on item.bl(). This step must therefore stay
@@ -63,48 +63,48 @@ namespace CloudStorage {
 			{
 				if (buffer.EqualsIgnoreCase("file_version"))
 				{
-					item.py(base.I());
+					item.py(base.GetResponseText());
 				}
 				else
 				{
-					item.F(this.BuildResourceId(base.I(), item.bl() == 0));
+					item.F(this.BuildResourceId(base.GetResponseText(), item.bl() == 0));
 				}
 			}
 			if (await this.t(prefix, "/modified_by/login"))
 			{
-				item.T(base.I());
+				item.T(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/modified_at"))
 			{
-				item.e(base.I());
+				item.e(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/name"))
 			{
-				item.Z(base.I());
+				item.Z(base.GetResponseText());
 			}
 			if (await this.t(prefix, "/owned_by/login"))
 			{
-				item.pm(base.I());
+				item.pm(base.GetResponseText());
 			}
 			// The parent id is always built with the file flag set to false.
 			if (await this.t(prefix, "/parent/id"))
 			{
-				item.pp(this.BuildResourceId(base.I(), false));
+				item.pp(this.BuildResourceId(base.GetResponseText(), false));
 			}
 			if (await this.t(prefix, "/purged_at") && !this.pJ())
 			{
-				item.pv(base.I());
+				item.pv(base.GetResponseText());
 			}
 			// The shared-link fields below are read only when this outer check passes.
 			if (await this.t(prefix, "/shared_link") && !this.pJ())
 			{
 				if (await this.t(prefix, "/shared_link/url"))
 				{
-					item.pc(base.I());
+					item.pc(base.GetResponseText());
 				}
 				if (await this.t(prefix, "/shared_link/effective_access"))
 				{
-					item.pa(this.GetCollaborationRole(base.I()));
+					item.pa(this.GetCollaborationRole(base.GetResponseText()));
 				}
 				if (await this.t(prefix, "/shared_link/permissions/can_download"))
 				{
@@ -112,11 +112,11 @@ namespace CloudStorage {
 				}
 				if (await this.t(prefix, "/shared_link/download_url") && !this.pJ())
 				{
-					item.pN(base.I());
+					item.pN(base.GetResponseText());
 				}
 				if (await this.t(prefix, "/shared_link/unshared_at") && !this.pJ())
 				{
-					item.pR(base.I());
+					item.pR(base.GetResponseText());
 				}
 				if (await this.t(prefix, "/shared_link/is_password_enabled"))
 				{
@@ -129,7 +129,7 @@ namespace CloudStorage {
 			}
 			if (await this.t(prefix, "/sync_state"))
 			{
-				item.pD(this.GetSyncState(base.I()));
+				item.pD(this.GetSyncState(base.GetResponseText()));
 			}
 			if (await this.t(prefix, "/tags"))
 			{
@@ -140,17 +140,17 @@ namespace CloudStorage {
 			}
 			if (await this.t(prefix, "/item_status"))
 			{
-				item.pU(CompareNames("active", base.I()) != 0);
+				item.pU(CompareNames("active", base.GetResponseText()) != 0);
 			}
 			if (await this.t(prefix, "/trashed_at") && !this.pJ())
 			{
-				item.pi(base.I());
+				item.pi(base.GetResponseText());
 			}
 			// This runs last, so its value replaces any value stored by the file_version /id step
 			// above.
 			if (await this.t(prefix, "/file_version/id"))
 			{
-				item.py(base.I());
+				item.py(base.GetResponseText());
 			}
 		}
 	
@@ -162,11 +162,11 @@ namespace CloudStorage {
 		{
 			if (await this.l("/json/id"))
 			{
-				return this.BuildResourceId(base.I(), isFile);
+				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}
 			if (await this.t("/json/entries", "/[1]/id"))
 			{
-				return this.BuildResourceId(base.I(), isFile);
+				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}
 			throw new ApiException(600, "Cannot parse resource Id from response.");
 		}

@@ -455,13 +455,13 @@ namespace CloudStorage
 
         void ReadSessionInfo()
         {
-            this.v("/json/session_endpoints/status");
-            sessionEndpointsStatus.Set(base.I());
-            this.v("/json/session_expires_at");
-            sessionExpiresAt.Set(base.I());
-            this.v("/json/part_size");
+            this.SelectPath("/json/session_endpoints/status");
+            sessionEndpointsStatus.Set(base.GetResponseText());
+            this.SelectPath("/json/session_expires_at");
+            sessionExpiresAt.Set(base.GetResponseText());
+            this.SelectPath("/json/part_size");
             FragmentBufferSize = g();
-            this.v("/json/num_parts_processed");
+            this.SelectPath("/json/num_parts_processed");
             // StartByte depends on FragmentBufferSize, so part_size must be read before this line.
             // For example, a part size of 1000 with 3 parts processed resumes at byte 3000.
             StartByte = FragmentBufferSize * base.Z();
@@ -479,7 +479,7 @@ namespace CloudStorage
         void ReadEntriesMetadata()
         {
             TextBuffer2 path = new TextBuffer2();
-            this.v("/json/entries");
+            this.SelectPath("/json/entries");
             int count = base.C();
 
             // Entry paths are 1-based, so the loop runs from 1 to count inclusive. A count of 0
@@ -498,19 +498,19 @@ namespace CloudStorage
             TextBuffer2 template = new TextBuffer2();
 
             this.Q(path, "/$parent");
-            parent.Set(base.I());
+            parent.Set(base.GetResponseText());
             // The file_ and folder_ parent prefixes are mapped to the f: and d: forms that
             // IsFileId and IsFolderId test, so parents can be used as resource ids.
             parent.Replace("file_", "f:");
             parent.Replace("folder_", "d:");
 
             this.Q(path, "/$scope");
-            scope.Set(base.I());
+            scope.Set(base.GetResponseText());
 
             this.Q(path, "/$template");
-            template.Set(base.I());
+            template.Set(base.GetResponseText());
 
-            this.v(path);
+            this.SelectPath(path);
             // Every item created from this entry shares the $parent, $scope and $template values
             // read above.
             for (JsonNode node = JsonDocument.M().S(); null != node; node = node.n())

@@ -39,7 +39,7 @@ namespace CloudStorage {
 				}
 				int portStart = authority.LastIndexOf(':');
 				if (authority.StartsWith("[", StringComparison.Ordinal) && authority.IndexOf(']') > portStart) portStart = -1;
-				port[0] = my(scheme[0], httpsScheme) ? httpsPort : httpPort;
+				port[0] = EqualsIgnoreCase(scheme[0], httpsScheme) ? httpsPort : httpPort;
 				if (portStart >= 0) {
 					int value;
 					if (!int.TryParse(authority.Substring(portStart + 1), out value)) throw new ApiException(153, "Invalid port in URL: " + url);
@@ -49,8 +49,8 @@ namespace CloudStorage {
 				host[0] = authority.Trim('[', ']');
 				basePath = "/";
 			}
-			if (!my(scheme[0], httpScheme) && !my(scheme[0], httpsScheme)) throw new ApiException(153, "Specified URLScheme (" + scheme[0] + ") is invalid.");
-			secure[0] = my(scheme[0], httpsScheme);
+			if (!EqualsIgnoreCase(scheme[0], httpScheme) && !EqualsIgnoreCase(scheme[0], httpsScheme)) throw new ApiException(153, "Specified URLScheme (" + scheme[0] + ") is invalid.");
+			secure[0] = EqualsIgnoreCase(scheme[0], httpsScheme);
 			int question = rest.IndexOf('?');
 			string pathPart = question < 0 ? rest : rest.Substring(0, question);
 			string queryPart = question < 0 ? "" : rest.Substring(question + 1);

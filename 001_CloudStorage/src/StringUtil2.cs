@@ -26,15 +26,10 @@ namespace CloudStorage {
 		// ---- strings ----
 		public static bool IsEmpty(string text) { return string.IsNullOrEmpty(text); }
 		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
-		public static bool VH(string text) { return string.IsNullOrEmpty(text); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool my(string a, string b) { return EqualsIgnoreCase(a, b); }
 		/// <summary>The chars from start up to (not including) end.</summary>
-		public static string K(string text, int start, int end) { return text.Substring(start, end - start); }
-		public static string Substring(string text, int start, int end) { return K(text, start, end); }
+		public static string Substring(string text, int start, int end) { return text.Substring(start, end - start); }
 		public static string SubstringFrom(string text, int start) { return start >= text.Length ? "" : text.Substring(start); }
-		public static string md(string text, int start) { return SubstringFrom(text, start); }
-		public static string r(string text) { return text == null ? "" : text.Trim(); }
 		public static string Normalize(string text) { return text == null ? "" : text.Trim(); }
 		/// <summary>Splits on separator; trim trims the parts, and empty parts are kept only when keepEmpty.</summary>
 		public static string[] J(string text, string separator, bool trim, bool keepEmpty) {
@@ -46,10 +41,8 @@ namespace CloudStorage {
 			}
 			return parts.ToArray();
 		}
-		public static string[] x(string text, string separator, bool trim) { return J(text, separator, trim, false); }
 		public static string[] Split(string text, string separator, bool trim) { return J(text, separator, trim, false); }
 		public static string[] Split(string text, string separator) { return J(text, separator, false, false); }
-		public static string[] mf(string text, string separator) { return J(text, separator, false, false); }
 		public static long VD(string text) { return TextFormat.ParseLong(text); }
 		/// <summary>Parses a hexadecimal number (a yEnc CRC); throws when it is not one.</summary>
 		public static long VT(string text) { return long.Parse((text ?? "").Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture); }
@@ -86,7 +79,6 @@ namespace CloudStorage {
 		public static string r() { return "----------" + Guid.NewGuid().ToString("N"); }
 		public static string J(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static byte[] GetBytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static byte[] Vf(string text) { return GetBytes(text); }
 		public static string VY(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
 		public static string Vb(byte[] data) { return VY(data); }
 		public static string GetString(byte[] data) { return VY(data); }

@@ -10,17 +10,13 @@ namespace CloudStorage {
 		public TextBuilder(int capacity) { sb = new StringBuilder(Math.Max(0, capacity)); }
 		public TextBuilder(string text) { sb = new StringBuilder(text); }
 
-		public void Append(string text) { sb.Append(text); }
-		public void Append(char c) { sb.Append(c); }
-		public TextBuilder uz(string text) { sb.Append(text); return this; }
-		public TextBuilder uz(char c) { sb.Append(c); return this; }
+		public TextBuilder Append(string text) { sb.Append(text); return this; }
+		public TextBuilder Append(char c) { sb.Append(c); return this; }
 		/// <summary>Inserts chars at index.</summary>
 		public void W(int index, char[] chars) { sb.Insert(index, chars); }
 		public void SetLength(int length) { sb.Length = length; }
-		public void M(int length) { sb.Length = length; }
-		public int x() { return sb.Length; }
+		public int GetLength() { return sb.Length; }
 		public string GetText() { return sb.ToString(); }
-		public string M() { return sb.ToString(); }
 		public override string ToString() { return sb.ToString(); }
 	}
 

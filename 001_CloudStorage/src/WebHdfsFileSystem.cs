@@ -386,7 +386,7 @@ namespace CloudStorage
 			BuildOperationUrl("TRUNCATE", filePath, url);
 			AddHeaderLong("newlength", newSize);
 			await SendCommandAsync(url.GetText(), 2, "");
-			v("/json/boolean");
+			SelectPath("/json/boolean");
 			return v();
 		}
 
@@ -481,8 +481,8 @@ namespace CloudStorage
 
 			BuildOperationUrl("GETHOMEDIRECTORY", "", url);
 			await SendCommandAsync(url.GetText(), 1, "");
-			v("/json/Path");
-			result.Set(I());
+			SelectPath("/json/Path");
+			result.Set(GetResponseText());
 		}
 
 		protected internal async Task FetchFileStatusAsync(String path, FileStatus status) {
@@ -540,7 +540,7 @@ namespace CloudStorage
 				{
 					TextBuffer2 item = new TextBuffer2();
 					X(typeQuotaPath, index);
-					item.Set(I());
+					item.Set(GetResponseText());
 					q(typeQuotaPath, index, "/quota");
 					long quota = Z();
 					q(typeQuotaPath, index, "/consumed");
@@ -566,7 +566,7 @@ namespace CloudStorage
 				parentPath.Append('/');
 			}
 
-			v("/json/FileStatuses/FileStatus");
+			SelectPath("/json/FileStatuses/FileStatus");
 			count = C();
 
 			TextBuffer2 itemPath = new TextBuffer2();
@@ -602,7 +602,7 @@ namespace CloudStorage
 			}
 
 			if (await t(jsonPath, "/group")) {
-				status.C(I());
+				status.C(GetResponseText());
 			}
 
 			if (await t(jsonPath, "/modificationTime")) {
@@ -612,16 +612,16 @@ namespace CloudStorage
 			if (await t(jsonPath, "/pathSuffix")) {
 				TextBuffer2 suffix = new TextBuffer2();
 
-				suffix.Set(I());
+				suffix.Set(GetResponseText());
 				status.H(suffix.GetText());
 			}
 
 			if (await t(jsonPath, "/owner")) {
-				status.r(I());
+				status.r(GetResponseText());
 			}
 
 			if (await t(jsonPath, "/permission")) {
-				status.U(I());
+				status.U(GetResponseText());
 			}
 
 			if (await t(jsonPath, "/replication")) {
@@ -633,14 +633,14 @@ namespace CloudStorage
 			}
 
 			if (await t(jsonPath, "/symlink")) {
-				status.Z(I());
+				status.Z(GetResponseText());
 			}
 
 			if (await t(jsonPath, "/type")) {
-				if (p("DIRECTORY", I()) == 0) {
+				if (p("DIRECTORY", GetResponseText()) == 0) {
 					status.eX(1);
 				}
-				else if (p("SYMLINK", I()) == 0) {
+				else if (p("SYMLINK", GetResponseText()) == 0) {
 					status.eX(2);
 				}
 				else {
@@ -714,7 +714,7 @@ namespace CloudStorage
 		}
 
 		private void CheckBooleanResult() {
-			v("/json/boolean");
+			SelectPath("/json/boolean");
 			if (!v()) {
 				throw new ApiException(600, "The operation failed for an unspecified reason (the server returned 'false')");
 			}
@@ -838,10 +838,10 @@ namespace CloudStorage
 				due.p(response.GetText());
 				await due.LP();
 				due.C("/json/RemoteException/exception");
-				message.Format("Server Error [%s]", I());
+				message.Format("Server Error [%s]", GetResponseText());
 				if (await l("/json/RemoteException/message")) {
 					message.Append(": ");
-					message.Append(I());
+					message.Append(GetResponseText());
 				}
 			}
 			catch (Exception)

@@ -289,8 +289,8 @@ namespace CloudStorage {
     public void AddCustomNamespace(string value) {
       int colon = value.IndexOf(":", StringComparison.Ordinal);
       if (colon > -1) {
-        string prefix = StringUtil2.K(value, 0, colon);
-        string uri = StringUtil2.md(value, colon + 1);
+        string prefix = StringUtil2.Substring(value, 0, colon);
+        string uri = StringUtil2.SubstringFrom(value, colon + 1);
         NamespaceDeclaration declaration = new NamespaceDeclaration(uri, prefix);
         if (collectNamespaces) Namespaces.Add(declaration);
         int depth = nameStack.Count;
@@ -341,8 +341,8 @@ namespace CloudStorage {
     /// </summary>
     public string GetAttributeValue() {
       if (attributeValueBuffered) {
-        if (tokenStart < tokenEnd) attributeValue.uz(Chars.ToString(tokenStart, tokenEnd - tokenStart));
-        return attributeValue.M();
+        if (tokenStart < tokenEnd) attributeValue.Append(Chars.ToString(tokenStart, tokenEnd - tokenStart));
+        return attributeValue.GetText();
       }
       else {
         return (tokenEnd > tokenStart) ? Chars.ToString(tokenStart, tokenEnd - tokenStart) : "";
@@ -477,7 +477,7 @@ namespace CloudStorage {
         // An empty result here means no byte-order mark was found, so the four bytes are part of
         // the document and are kept. After a UTF-16 mark, only the two bytes that follow it are
         // content.
-        if (!StringUtil2.VH(detectedEncoding)) {
+        if (!StringUtil2.IsNullOrEmpty(detectedEncoding)) {
           if (!isUtf16) return;
           header.J(new byte[] { (byte)b2, (byte)b3 });
         }
@@ -885,7 +885,7 @@ namespace CloudStorage {
         bool absolute = false;
         if (xpath.StartsWith("/", StringComparison.Ordinal)) {
           absolute = true;
-          xpath = StringUtil2.md(xpath, 1);
+          xpath = StringUtil2.SubstringFrom(xpath, 1);
         }
         XmlNode node = null;
         if ((absolute || Current == null)) {
@@ -1026,21 +1026,21 @@ namespace CloudStorage {
     private void DecodeEntity(StringBuilder source, int start, int stop, TextBuilder output) {
       int length = stop - start;
       if ((length == 2 && source[start] == 'l' && source[start + 1] == 't'))
-        output.uz('<');
+        output.Append('<');
       else if ((length == 2 && source[start] == 'g' && source[start + 1] == 't'))
-        output.uz('>');
+        output.Append('>');
       else if ((length == 3 && source[start] == 'a' && source[start + 1] == 'm' && source[start + 2] == 'p'))
-        output.uz('&');
+        output.Append('&');
       else if ((length == 4 && source[start] == 'a' && source[start + 1] == 'p' && source[start + 2] == 'o' && source[start + 3] == 's'))
-        output.uz('\'');
+        output.Append('\'');
       else if ((length == 4 && source[start] == 'q' && source[start + 1] == 'u' && source[start + 2] == 'o' && source[start + 3] == 't'))
-        output.uz('\"');
+        output.Append('\"');
       else if (length > 0 && source[start] == '#') {
         try {
           if (source[start + 1] == 'x')
-            output.uz((char)StringUtil2.Vn(source.ToString(start + 2, stop - (start + 2))));
+            output.Append((char)StringUtil2.Vn(source.ToString(start + 2, stop - (start + 2))));
           else
-            output.uz((char)int.Parse(source.ToString(start + 1, stop - (start + 1))));
+            output.Append((char)int.Parse(source.ToString(start + 1, stop - (start + 1))));
         }
         catch (Exception) { }
       }
@@ -1057,15 +1057,15 @@ namespace CloudStorage {
       if (buildDom || stringProcessingOptions == 1) {
         DecodeEntity(Chars, entityStart, entityEnd, result);
       }
-      if (result.x() == 0) {
+      if (result.GetLength() == 0) {
         string entityName = Substring(entityStart, entityEnd);
         // A bare '&' followed by a non-name character leaves an empty name. In strict, non-lenient
         // mode that is an error.
-        if (!IsLenient() && StringUtil2.VH(entityName)) throw new ApiException(204, "Unescaped character " + Chars[entityStart - 1] + " in the XML");
-        result.uz('&');
-        result.uz(entityName);
+        if (!IsLenient() && StringUtil2.IsNullOrEmpty(entityName)) throw new ApiException(204, "Unescaped character " + Chars[entityStart - 1] + " in the XML");
+        result.Append('&');
+        result.Append(entityName);
         if (terminator == ';')
-          result.uz(terminator);
+          result.Append(terminator);
       }
       // The handler may replace the value. OnEvalEntity passes it in a one-element array and reads
       // the slot back.
@@ -1073,7 +1073,7 @@ namespace CloudStorage {
         string entityKey = Substring(entityStart, entityEnd);
         OnEvalEntity(entityKey, result);
       }
-      return result.M();
+      return result.GetText();
     }
     /// <summary>
     /// Interns the tag name. In strict mode a namespace scope is opened and the name is pushed for
@@ -1101,7 +1101,7 @@ namespace CloudStorage {
       if (strict && attributeName.StartsWith("xmlns", StringComparison.Ordinal)) {
         string prefix = "";
         int colon = attributeName.IndexOf(":", StringComparison.Ordinal);
-        if (colon > 0) prefix = StringUtil2.md(attributeName, colon + 1);
+        if (colon > 0) prefix = StringUtil2.SubstringFrom(attributeName, colon + 1);
         string uri = GetToken();
         NamespaceDeclaration declaration = new NamespaceDeclaration(uri, prefix);
         if (collectNamespaces) {
@@ -1150,7 +1150,7 @@ namespace CloudStorage {
     /// building or strict mode resolves namespaces; otherwise the namespace is reported as empty.
     /// </summary>
     private void StartElement(bool selfClosing) {
-      if (elementName.Length == 6 && StringUtil2.my("SCRIPT", elementName)) {
+      if (elementName.Length == 6 && StringUtil2.EqualsIgnoreCase("SCRIPT", elementName)) {
         inScript = true;
       }
       if (buildDom || strict) {
@@ -1186,7 +1186,7 @@ namespace CloudStorage {
     private void EndElement(bool selfClosing) {
       FlushText(0);
       string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
-      if (inScript && StringUtil2.my(name, "SCRIPT")) {
+      if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
       if (buildDom || strict) {
@@ -1247,7 +1247,7 @@ namespace CloudStorage {
     private async Task EndElementAsync(bool selfClosing) {
       FlushText(0);
       string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
-      if (inScript && StringUtil2.my(name, "SCRIPT")) {
+      if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
       if (buildDom || strict) {
@@ -1316,7 +1316,7 @@ namespace CloudStorage {
       if (tokenStart < tokenEnd) text = Substring(tokenStart, tokenEnd); else text = "";
       int space = text.IndexOf(" ", StringComparison.Ordinal);
       if (space > -1) {
-        string rest = StringUtil2.md(text, space + 1);
+        string rest = StringUtil2.SubstringFrom(text, space + 1);
         // AttributePattern yields name=value pairs from the instruction body. Group 1 is the name,
         // group 3 is the value, and the back-reference closes the value with the same quote that
         // opened it.
@@ -1327,7 +1327,7 @@ namespace CloudStorage {
             string value = match.o(3);
             // Records the declared encoding so that the stream and file readers set up after
             // DetectEncodingAsync decode the rest of the input with it.
-            if (StringUtil2.my(name, "encoding")) {
+            if (StringUtil2.EqualsIgnoreCase(name, "encoding")) {
               detectedEncoding = value;
             }
             if (streamAttributes) {
@@ -1396,8 +1396,8 @@ namespace CloudStorage {
       int colon = qualifiedName.IndexOf(':');
       string localName, prefix;
       if (colon > 0) {
-        localName = StringUtil2.md(qualifiedName, colon + 1);
-        prefix = StringUtil2.K(qualifiedName, 0, colon);
+        localName = StringUtil2.SubstringFrom(qualifiedName, colon + 1);
+        prefix = StringUtil2.Substring(qualifiedName, 0, colon);
       }
       else {
         localName = qualifiedName;
@@ -1444,7 +1444,7 @@ namespace CloudStorage {
     private string StripPrefix(string name) {
       int colon = name.IndexOf(':');
       if (colon > 0) {
-        return StringUtil2.md(name, colon + 1);
+        return StringUtil2.SubstringFrom(name, colon + 1);
       }
       else {
         return name;
@@ -1500,11 +1500,11 @@ namespace CloudStorage {
       string prefix = "";
       int colon = name.IndexOf(':');
       if (colon > 0) {
-        prefix = StringUtil2.K(name, 0, colon);
+        prefix = StringUtil2.Substring(name, 0, colon);
         if (prefix.Equals("xml")) {
           uri = "http://www.w3.org/XML/1998/namespace";
         }
-        localName = StringUtil2.md(name, colon + 1);
+        localName = StringUtil2.SubstringFrom(name, colon + 1);
       }
       uri = ResolveAttributeNamespace(prefix);
       return new QualifiedName(prefix, localName, uri, name);
@@ -1618,8 +1618,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  if (tokenEnd > tokenStart) attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  if (tokenEnd > tokenStart) attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   state = 7;
                   if (ch != ';') {
                     position--;
@@ -1642,8 +1642,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 11;
                   if (ch != ';') {
@@ -1665,8 +1665,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 12;
                   if (ch != ';') {
@@ -2075,7 +2075,7 @@ namespace CloudStorage {
                   state = 15;
                   entityStart = position;
                   attributeValueBuffered = true;
-                  attributeValue.M(0);
+                  attributeValue.SetLength(0);
                   break;
                 default:
                   tokenStart = position - 1;
@@ -2127,7 +2127,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2149,7 +2149,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2289,8 +2289,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  if (tokenEnd > tokenStart) attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  if (tokenEnd > tokenStart) attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   state = 7;
                   if (ch != ';') {
                     position--;
@@ -2310,8 +2310,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 11;
                   if (ch != ';') {
@@ -2332,8 +2332,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 12;
                   if (ch != ';') {
@@ -2706,7 +2706,7 @@ namespace CloudStorage {
                   state = 15;
                   entityStart = position;
                   attributeValueBuffered = true;
-                  attributeValue.M(0);
+                  attributeValue.SetLength(0);
                   break;
                 default:
                   tokenStart = position - 1;
@@ -2754,7 +2754,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2776,7 +2776,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2985,11 +2985,11 @@ namespace CloudStorage {
     /// </summary>
     public void OnEvalEntity(string entity, TextBuilder value) {
       if (handler != null) {
-        string[] result = new string[] { value.M() };
+        string[] result = new string[] { value.GetText() };
 
         handler.As(entity, result);
-        value.M(0);
-        value.uz(result[0]);
+        value.SetLength(0);
+        value.Append(result[0]);
       }
     }
     public void OnStartElement(string namespaceUri, string localName, string qualifiedName, bool selfClosing) {

@@ -701,11 +701,11 @@ namespace CloudStorage
         {
             for (int index = 0; index < forbiddenHeaders.Length; index++)
             {
-                if (StringUtil2.my(name, forbiddenHeaders[index]))
+                if (StringUtil2.EqualsIgnoreCase(name, forbiddenHeaders[index]))
                 {
                     return true;
                 }
-                if (StringUtil2.my(name, "te") && !StringUtil2.my(value, "trailers"))
+                if (StringUtil2.EqualsIgnoreCase(name, "te") && !StringUtil2.EqualsIgnoreCase(value, "trailers"))
                 {
                     return true;
                 }
@@ -801,7 +801,7 @@ namespace CloudStorage
 
         public static byte[] EncodeHeaders(bool huffman, ObjectList2 headers, HeaderTable table, string neverIndexedNames)
         {
-            string[] names = neverIndexedNames.Length > 0 ? StringUtil2.x(neverIndexedNames, ",", true) : new string[0];
+            string[] names = neverIndexedNames.Length > 0 ? StringUtil2.Split(neverIndexedNames, ",", true) : new string[0];
             ByteReader output = new ByteReader();
             for (int index = 0; index < headers.Count; index++)
             {
@@ -811,7 +811,7 @@ namespace CloudStorage
                 int tableIndex;
                 for (int j = 0; j < names.Length; j++)
                 {
-                    if (StringUtil2.my(name, names[j]))
+                    if (StringUtil2.EqualsIgnoreCase(name, names[j]))
                     {
                         neverIndex = true;
                         break;
@@ -862,7 +862,7 @@ namespace CloudStorage
                         {
                             byte[] prefix = EncodeInteger(name.Length, 7);
                             output.M(prefix);
-                            output.M(StringUtil2.Vf(name));
+                            output.M(StringUtil2.GetBytes(name));
                         }
                     }
 
@@ -879,7 +879,7 @@ namespace CloudStorage
                     {
                         byte[] prefix = EncodeInteger(value.Length, 7);
                         output.M(prefix);
-                        output.M(StringUtil2.Vf(value));
+                        output.M(StringUtil2.GetBytes(value));
                     }
 
                     if (!neverIndex)
