@@ -17,26 +17,26 @@ namespace CloudStorage {
 			} else {
 				bun = Cd();
 			}
-			short SelectedId = Reader.b();
+			short SelectedId = Reader.ReadInt16();
 			bun.iik = SelectedId;
 			short KeyShareResult = await Ip(SelectedId);
 			SelectedId = KeyShareResult;
 			bun.iij = SelectedId;
-			bun.C = Reader.fj(32);
-			byte[] SessionId = Reader.fj(Reader.n());
+			bun.C = Reader.ReadBytes(32);
+			byte[] SessionId = Reader.ReadBytes(Reader.ReadUInt8());
 			SessionTicket ResumedSession = IL(SessionId);
 			if (ResumedSession != null)
 				jE("Resuming previous SSL session.");
-			int PairCount = Reader.b() / 2;
+			int PairCount = Reader.ReadInt16() / 2;
 			int[] OfferedCipherSuites = new int[PairCount];
 			for (int OfferedIndex = 0; OfferedIndex < PairCount; OfferedIndex++) {
-				OfferedCipherSuites[OfferedIndex] = (Reader.b() & 0xFFFF);
+				OfferedCipherSuites[OfferedIndex] = (Reader.ReadInt16() & 0xFFFF);
 			}
 			jE(In(OfferedCipherSuites));
 			// Exactly one offered method must be the null method (0); if none is,
 			// CompressionMethod stays -1 and the handshake is refused. Any other offered methods
 			// are ignored.
-			byte[] CompressionMethods = Reader.fj(Reader.n());
+			byte[] CompressionMethods = Reader.ReadBytes(Reader.ReadUInt8());
 			int CompressionMethod = -1;
 			for (int CompressionIndex = 0; CompressionIndex < CompressionMethods.Length; CompressionIndex++) {
 				if (CompressionMethods[CompressionIndex] == 0) {
@@ -50,7 +50,7 @@ namespace CloudStorage {
 			}
 			ObjectList2 Extensions = new ObjectList2();
 			ObjectList2 ExtensionData = new ObjectList2();
-			int ExtensionsLength = Reader.a();
+			int ExtensionsLength = Reader.GetRemaining();
 			if (ExtensionsLength > 0) {
 				// The extensions block is read as 2-byte type, 2-byte length and body; a byte
 				// count that differs from the declared total length is reported as malformed.
@@ -134,14 +134,14 @@ namespace CloudStorage {
 					}
 					case 45: {
 						ByteReader PskModesReader = new ByteReader(ExtensionBytes);
-						int PskModeCount = PskModesReader.n();
+						int PskModeCount = PskModesReader.ReadUInt8();
 						// Mode values are read only to advance the reader. Leftover bytes after
 						// the count mean the length byte disagrees with the body.
 						while (PskModeCount > 0) {
-							int PskMode = PskModesReader.n();
+							int PskMode = PskModesReader.ReadUInt8();
 							PskModeCount--;
 						}
-						if (PskModesReader.a() != 0) {
+						if (PskModesReader.GetRemaining() != 0) {
 							await c(50, "Invalid EXT_PSK_KEY_EXCHANGE_MODES");
 						}
 						break;
@@ -310,12 +310,12 @@ namespace CloudStorage {
 						// Replaces the transcript with a synthetic message of type 254. It has a
 						// zero 24-bit length prefix followed by the transcript hash, so the
 						// retried ClientHello hashes onto it.
-						byte[] KeyShareBytes = bun.q(bup.I());
-						bup.dz();
-						bup.q(254);
-						bup.M(new byte[2]);
-						bup.q(KeyShareBytes.Length);
-						bup.M(KeyShareBytes);
+						byte[] KeyShareBytes = bun.q(bup.GetArray());
+						bup.ResetBuffer();
+						bup.WriteUInt8(254);
+						bup.Write(new byte[2]);
+						bup.WriteUInt8(KeyShareBytes.Length);
+						bup.Write(KeyShareBytes);
 						// The retry always asks for the first entry of MatchedGroups, which
 						// follows the client's supported-groups order.
 						await SendHelloRetryRequest(bun, CipherSuite.fW(), (int)MatchedGroups[0]);
@@ -379,21 +379,21 @@ namespace CloudStorage {
 		private async System.Threading.Tasks.Task SendHelloRetryRequest(CryptoUtils Handshake, int GroupCode, int KeyShareGroup) {
 			ByteReader Request = null;
 			Request = ja(2);
-			Request.D(771);
-			Request.M(HostNameMatcher.oo);
-			Request.q(Handshake.J.Length);
-			Request.M(Handshake.J);
-			Request.D(GroupCode);
-			Request.q(Handshake.iir.g());
+			Request.WriteUInt16(771);
+			Request.Write(HostNameMatcher.oo);
+			Request.WriteUInt8(Handshake.J.Length);
+			Request.Write(Handshake.J);
+			Request.WriteUInt16(GroupCode);
+			Request.WriteUInt8(Handshake.iir.g());
 			ByteReader Extensions = new ByteReader();
-			Extensions.D(51);
-			Extensions.D(2);
-			Extensions.D(KeyShareGroup);
-			Extensions.D(43);
-			Extensions.D(2);
-			Extensions.fC(Handshake.iij);
-			Request.D(Extensions.v());
-			Request.M(Extensions.l());
+			Extensions.WriteUInt16(51);
+			Extensions.WriteUInt16(2);
+			Extensions.WriteUInt16(KeyShareGroup);
+			Extensions.WriteUInt16(43);
+			Extensions.WriteUInt16(2);
+			Extensions.WriteInt16(Handshake.iij);
+			Request.WriteUInt16(Extensions.GetLength());
+			Request.Write(Extensions.ToArray());
 			await jQ(Request);
 			jE("HelloRetryRequest message sent");
 			// Set after sending, so the next ClientHello keeps this bun state and cannot trigger

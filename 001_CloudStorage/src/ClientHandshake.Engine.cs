@@ -148,7 +148,7 @@ namespace CloudStorage {
 		/// <summary>Starts holding output back until pB sends the flight.</summary>
 		private void pd() { buy = new ByteReader(); }
 		/// <summary>A warning alert of TLS 1.3 with description 1: logged with its remaining bytes.</summary>
-		private void jT(ByteReader input) { jE("Warning alert received" + (input.a() > 0 ? ": " + StringUtil2.ToHex(input.W(input.e(), input.a())) : "")); }
+		private void jT(ByteReader input) { jE("Warning alert received" + (input.GetRemaining() > 0 ? ": " + StringUtil2.ToHex(input.CopyRange(input.GetPosition(), input.GetRemaining())) : "")); }
 
 		// ---- steps that the files hold as methods ----
 		private Task<ByteReader> jw(ByteReader record) { return RecordDecryptStateMachine(record); }
@@ -274,7 +274,7 @@ namespace CloudStorage {
 		private Task Cp() { var m = new EcdhClientKeyExchangeMachine { Owner = this, State = -1, Builder = NewBuilder() }; m.Builder.Start(ref m); return m.Builder.Task; }
 		private Task CC() { var m = new DhClientKeyExchangeMachine { Owner = this, State = -1, Builder = NewBuilder() }; m.Builder.Start(ref m); return m.Builder.Task; }
 		private Task jQ(ByteReader message) { var m = new FinishedSendTask { Owner = this, FinishedRecord = message, State = -1, Builder = NewBuilder() }; m.Builder.Start(ref m); return m.Builder.Task; }
-		private Task x(byte contentType, short version, ByteReader data) { return J(contentType, version, data.I(), 0, data.v()); }
+		private Task x(byte contentType, short version, ByteReader data) { return J(contentType, version, data.GetArray(), 0, data.GetLength()); }
 		private Task J(byte contentType, short version, byte[] data, int offset, int length) {
 			var m = new RecordSendTask { Owner = this, ContentType = contentType, ProtocolVersion = version, Data = data, Offset = offset, Length = length, State = -1, Builder = NewBuilder() };
 			m.Builder.Start(ref m); return m.Builder.Task;

@@ -55,7 +55,7 @@ namespace CloudStorage
             private async Task RunAsync()
             {
                 Engine.jE("ClientHello (SSL2) message received");
-                ClientVersion = Input.b();
+                ClientVersion = Input.ReadInt16();
                 // Versions are compared as 16-bit values where 768 is major 3, minor 0; anything
                 // below that is rejected before any session state is created.
                 if (ClientVersion < 768)
@@ -74,13 +74,13 @@ namespace CloudStorage
                 // Each cipher entry in this hello form takes 3 bytes, so the byte length is
                 // divided by 3; for example 30 bytes gives 10 entries. A length that is not a
                 // multiple of 3 drops the remainder.
-                CipherCount = Input.b() / 3;
-                Index = Input.b();
-                ChallengeLength = Input.b();
+                CipherCount = Input.ReadInt16() / 3;
+                Index = Input.ReadInt16();
+                ChallengeLength = Input.ReadInt16();
                 CipherList = new int[CipherCount];
                 for (CipherIndex = 0; CipherIndex < CipherCount; CipherIndex++)
                 {
-                    CipherList[CipherIndex] = Input.r();
+                    CipherList[CipherIndex] = Input.ReadUInt24();
                 }
                 Engine.jE(ClientHandshake.In(CipherList));
                 CipherSuiteInfo = CipherSuiteNames.k(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
@@ -95,9 +95,9 @@ namespace CloudStorage
                 Engine.jE("Selected Cipher Suite: " + CipherSuiteInfo);
                 // The bytes read here are consumed from the input and then replaced by the engine
                 // value on the next line.
-                SecretA = Input.fj(Index);
+                SecretA = Input.ReadBytes(Index);
                 SecretA = Engine.CB();
-                Challenge = Input.fj(ChallengeLength);
+                Challenge = Input.ReadBytes(ChallengeLength);
                 // The challenge is read before its length is checked, so a short challenge still
                 // consumes its bytes from the input before the exception.
                 if (ChallengeLength < 16)
@@ -195,8 +195,8 @@ namespace CloudStorage
                 Extensions = new ByteReader();
                 // The extensions block is empty, so the message carries a zero length followed by
                 // no extension bytes.
-                Message.D(Extensions.v());
-                Message.M(Extensions.l());
+                Message.WriteUInt16(Extensions.GetLength());
+                Message.Write(Extensions.ToArray());
                 await Engine.jQ(Message);
                 Engine.jE("Encrypted Extensions message sent");
             }
@@ -403,7 +403,7 @@ namespace CloudStorage
                 {
                     await Engine.IV("ServerHello");
                 }
-                Version = Input.b();
+                Version = Input.ReadInt16();
                 if (!Engine.IK(Version))
                 {
                     throw new ApiException(276, "Error during handshake: The client and server cannot communicate, because they do not possess a common algorithm.");
@@ -411,7 +411,7 @@ namespace CloudStorage
                 // RemainingLength tracks the bytes of this message still unread; each field read
                 // subtracts its size so a positive value at the end means extensions follow.
                 RemainingLength -= 2;
-                Engine.bun.iim = Input.fj(32);
+                Engine.bun.iim = Input.ReadBytes(32);
                 Engine.cQ("ServerRandom", Engine.bun.iim);
                 // A server random equal to this marker turns the message into a retry request; a
                 // second one in the same session is refused.
@@ -460,9 +460,9 @@ namespace CloudStorage
                     Engine.jE(ClientHandshake.IS(Version));
                     // The session id is a one-byte length followed by that many bytes, so it costs
                     // its length plus 1.
-                    Engine.bun.J = Input.fj(Input.n());
+                    Engine.bun.J = Input.ReadBytes(Input.ReadUInt8());
                     RemainingLength -= Engine.bun.J.Length + 1;
-                    CipherSuiteId = Input.b();
+                    CipherSuiteId = Input.ReadInt16();
                     RemainingLength -= 2;
                     CipherSuiteSupported = false;
                     for (CipherIndex = 0; CipherIndex < Engine.N.Length; CipherIndex++)
@@ -480,13 +480,13 @@ namespace CloudStorage
                     Engine.jE("Selected cipher suite: " + CipherSuiteNames.K(CipherSuiteId));
                     Engine.bun.iir.v(CipherSuiteId);
                     Engine.bun.c.v(CipherSuiteId);
-                    CompressionMethod = Input.n();
+                    CompressionMethod = Input.ReadUInt8();
                     RemainingLength--;
                     Engine.bun.iir.S(CompressionMethod);
                     Engine.bun.c.S(CompressionMethod);
                     if (RemainingLength > 0)
                     {
-                        ExtensionsRemaining = Input.b();
+                        ExtensionsRemaining = Input.ReadInt16();
                         GroupId = 0;
                         KeyLength = 0;
                         KeyExchangeKey = null;
@@ -494,8 +494,8 @@ namespace CloudStorage
                         // 4 plus the data length per pass.
                         while (ExtensionsRemaining > 0)
                         {
-                            ExtensionType = Input.b();
-                            ExtensionDataLength = Input.b();
+                            ExtensionType = Input.ReadInt16();
+                            ExtensionDataLength = Input.ReadInt16();
                             ExtensionTypeCode = ExtensionType;
                             switch (ExtensionTypeCode)
                             {
@@ -505,7 +505,7 @@ namespace CloudStorage
                                     if (HelloRetryRequested)
                                     {
                                         GroupMatched = false;
-                                        GroupIdValue = Input.b();
+                                        GroupIdValue = Input.ReadInt16();
                                         GroupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
                                         for (GroupNameIndex = 0; GroupNameIndex < GroupNames.Length; GroupNameIndex++)
                                         {
@@ -530,10 +530,10 @@ namespace CloudStorage
                                         {
                                             await Engine.c(47, "The server sent more than one server_share entry.");
                                         }
-                                        GroupId = Input.b();
+                                        GroupId = Input.ReadInt16();
                                         Engine.jE("Selected Group: " + HostNameMatcher.l(GroupId));
-                                        KeyLength = Input.b();
-                                        KeyExchangeKey = Input.fj(KeyLength);
+                                        KeyLength = Input.ReadInt16();
+                                        KeyExchangeKey = Input.ReadBytes(KeyLength);
                                         Engine.cQ("group_key", KeyExchangeKey);
                                         // The loop clears the candidate on each step, so after the
                                         // loop only a match is left in the session.
@@ -553,16 +553,16 @@ namespace CloudStorage
                                     }
                                     break;
                                 case 41:
-                                    PreSharedKeyLength = Input.b();
+                                    PreSharedKeyLength = Input.ReadInt16();
                                     await Engine.c(47, "Unsupported EXT_PRE_SHARED_KEY.");
                                     break;
                                 case 44:
-                                    Engine.bun.A = Input.fj(Input.b());
+                                    Engine.bun.A = Input.ReadBytes(Input.ReadInt16());
                                     break;
                                 default:
                                     // Unknown extensions are skipped by reading and discarding
                                     // their data.
-                                    Input.fj(ExtensionDataLength);
+                                    Input.ReadBytes(ExtensionDataLength);
                                     break;
                             }
                             ExtensionsRemaining -= 4 + ExtensionDataLength;
@@ -581,21 +581,21 @@ namespace CloudStorage
                     {
                         Engine.bun.J = null;
                         Engine.bun.Vy();
-                        Record = Engine.bup.I();
+                        Record = Engine.bup.GetArray();
                         // The split point is where this message starts within the transcript
                         // buffer: its length minus the body length plus the 4-byte header, and one
                         // more byte.
-                        RecordSplit = Record.Length - (Input.v() - 4 - 1);
+                        RecordSplit = Record.Length - (Input.GetLength() - 4 - 1);
                         // Everything before this message is reduced and written back as a single
                         // synthetic message of type 254 with a 3-byte length, followed by the
                         // retry message bytes unchanged.
-                        EncryptedRecord = Engine.bun.q(Engine.bup.W(0, RecordSplit));
-                        Engine.bup.dz();
-                        Engine.bup.q(254);
-                        Engine.bup.M(new byte[2]);
-                        Engine.bup.q(EncryptedRecord.Length);
-                        Engine.bup.M(EncryptedRecord);
-                        Engine.bup.c(Record, RecordSplit, Record.Length - RecordSplit);
+                        EncryptedRecord = Engine.bun.q(Engine.bup.CopyRange(0, RecordSplit));
+                        Engine.bup.ResetBuffer();
+                        Engine.bup.WriteUInt8(254);
+                        Engine.bup.Write(new byte[2]);
+                        Engine.bup.WriteUInt8(EncryptedRecord.Length);
+                        Engine.bup.Write(EncryptedRecord);
+                        Engine.bup.Write(Record, RecordSplit, Record.Length - RecordSplit);
                         await Engine.pI();
                         Record = null;
                         EncryptedRecord = null;
@@ -644,12 +644,12 @@ namespace CloudStorage
                     DowngradeMarker = null;
                     DowngradeMessage = null;
                 }
-                SessionId = Input.fj(Input.n());
+                SessionId = Input.ReadBytes(Input.ReadUInt8());
                 RemainingLength -= SessionId.Length + 1;
                 // The cipher id is masked to 16 bits so a value read as a negative short becomes
                 // its unsigned form.
-                NegotiatedCipher = Input.b() & 65535;
-                CompressionFlag = Input.n();
+                NegotiatedCipher = Input.ReadInt16() & 65535;
+                CompressionFlag = Input.ReadUInt8();
                 // Three bytes: two for the cipher suite and one for the compression flag.
                 RemainingLength -= 3;
                 Engine.bun.J = SessionId;
@@ -660,7 +660,7 @@ namespace CloudStorage
                 Engine.bun.Vy();
                 if (RemainingLength > 0)
                 {
-                    ExtensionLength = Input.b();
+                    ExtensionLength = Input.ReadInt16();
                     Engine.S(Input, ExtensionLength);
                 }
                 Engine.jE(ClientHandshake.IS(Engine.bun.iij));

@@ -31,10 +31,10 @@ namespace CloudStorage {
             LogHexDump("preHandshakeSecret", derivedSecret);
             byte[] handshakeSecret = CipherSuiteNames.l(suite.fj(), derivedSecret, sharedSecret);
             LogHexDump("Tls13_HandshakeSecret", handshakeSecret);
-            if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.l());
+            if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.ToArray());
             // The transcript is hashed as it stands now. No later handshake message may be
             // appended before this point, or both handshake traffic secrets change.
-            byte[] transcriptHash = SecurityContext.q(HandshakeMessages.l());
+            byte[] transcriptHash = SecurityContext.q(HandshakeMessages.ToArray());
             LogHexDump("h2", transcriptHash);
             ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.k, transcriptHash, HostNameMatcher.iii);
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ClientHandshakeTrafficSecret);
@@ -72,16 +72,16 @@ namespace CloudStorage {
 
         private void ParseApplicationProtocols(ByteReader reader, int length) {
             while (length > 0) {
-                int extensionType = reader.b();
-                int extensionLength = reader.b();
+                int extensionType = reader.ReadInt16();
+                int extensionLength = reader.ReadInt16();
                 switch (extensionType) {
                 case 16:
                     {
-                        int listLength = reader.b();
+                        int listLength = reader.ReadInt16();
                         while (listLength > 0) {
-                            int nameLength = reader.n();
+                            int nameLength = reader.ReadUInt8();
                             if (NegotiatedProtocol.Length > 0) NegotiatedProtocol += ",";
-                            NegotiatedProtocol += StringUtil2.VY(reader.fj(nameLength));
+                            NegotiatedProtocol += StringUtil2.VY(reader.ReadBytes(nameLength));
                             // Each name has a one-byte length prefix, so a two-character name uses
                             // 3 bytes of the list. Several names are joined with commas in
                             // NegotiatedProtocol.
@@ -91,7 +91,7 @@ namespace CloudStorage {
                     }
                 default:
                     {
-                        reader.fj(extensionLength);
+                        reader.ReadBytes(extensionLength);
                         break;
                     }
                 }
@@ -107,25 +107,25 @@ namespace CloudStorage {
         /// first two bytes of that extension's data.
         /// </summary>
         private bool TryReadSelectedVersion(ByteReader reader, int[] version) {
-            int position = reader.e();
+            int position = reader.GetPosition();
             try {
                 // Skips a one-byte-length field, a two-byte value and a one-byte value to reach
                 // the extension block.
-                reader.fj(reader.n());
-                reader.b();
-                reader.n();
-                if (reader.a() > 2) {
-                    int extensionsLength = reader.b();
+                reader.ReadBytes(reader.ReadUInt8());
+                reader.ReadInt16();
+                reader.ReadUInt8();
+                if (reader.GetRemaining() > 2) {
+                    int extensionsLength = reader.ReadInt16();
                     // end is measured from just after the two-byte extensions length.
-                    int end = extensionsLength + reader.e();
-                    while (reader.e() < end) {
-                        int extensionType = reader.b();
-                        int extensionLength = reader.b();
+                    int end = extensionsLength + reader.GetPosition();
+                    while (reader.GetPosition() < end) {
+                        int extensionType = reader.ReadInt16();
+                        int extensionLength = reader.ReadInt16();
                         if (extensionType == 43) {
-                            version[0] = reader.b();
+                            version[0] = reader.ReadInt16();
                             return true;
                         }
-                        reader.fj(extensionLength);
+                        reader.ReadBytes(extensionLength);
                     }
                 }
                 return false;
@@ -134,7 +134,7 @@ namespace CloudStorage {
                 return false;
             }
             finally {
-                reader.W(position);
+                reader.SetPosition(position);
             }
         }
 
@@ -144,9 +144,9 @@ namespace CloudStorage {
             // When SecurityContext.uX() holds, the ciphertext carries a two-byte length prefix.
             // Otherwise the whole body of length bytes is the ciphertext.
             if (SecurityContext.uX()) {
-                encryptedLength = reader.b();
+                encryptedLength = reader.ReadInt16();
             }
-            byte[] encrypted = reader.fj(encryptedLength);
+            byte[] encrypted = reader.ReadBytes(encryptedLength);
             byte[] preMasterSecret = SecurityContext.U(encrypted);
             // The expected bytes come from iik. For 771 (0x0303), both majorVersion and
             // minorVersion are 3.
@@ -166,7 +166,7 @@ namespace CloudStorage {
             this.ReportSslStatus("ClientKeyExchange with client's diffie-hellman public key received");
             // The DH key has a two-byte length prefix, while the ECDH key below has a one-byte
             // one. An empty key raises 276 without a certificate and 278 with one.
-            byte[] publicKey = reader.fj(reader.b());
+            byte[] publicKey = reader.ReadBytes(reader.ReadInt16());
             if (publicKey.Length != 0) {
                 SecurityContext.j.uj(publicKey);
             }
@@ -184,8 +184,8 @@ namespace CloudStorage {
         private void ProcessEcdhClientKeyExchange(ByteReader reader) {
             this.ReportSslStatus("ClientKeyExchange with client's Elliptic Curve Diffie-Hellman public key received");
             // Only the low byte counts, so the key is at most 255 bytes.
-            int keyLength = reader.n() & 255;
-            byte[] publicKey = reader.fj(keyLength);
+            int keyLength = reader.ReadUInt8() & 255;
+            byte[] publicKey = reader.ReadBytes(keyLength);
             if (publicKey.Length != 0) {
                 SecurityContext.j.uj(publicKey);
             }
@@ -207,29 +207,29 @@ namespace CloudStorage {
 
         private ByteReader BuildClientHello() {
             ByteReader hello = this.CreateEmptyRecord(1);
-            hello.fC(SecurityContext.iik);
-            hello.M(SecurityContext.C);
+            hello.WriteInt16(SecurityContext.iik);
+            hello.Write(SecurityContext.C);
             if (SecurityContext.J != null) {
-                hello.q(SecurityContext.J.Length);
-                hello.M(SecurityContext.J);
+                hello.WriteUInt8(SecurityContext.J.Length);
+                hello.Write(SecurityContext.J);
             }
             else {
-                hello.q(0);
+                hello.WriteUInt8(0);
             }
             // Two bytes per suite, so 5 suites give a list length of 10.
-            hello.D(this.CipherSuites.Length * 2);
+            hello.WriteUInt16(this.CipherSuites.Length * 2);
             for (int index = 0; index < this.CipherSuites.Length; index++) {
-                hello.D(this.CipherSuites[index]);
+                hello.WriteUInt16(this.CipherSuites[index]);
             }
             // A one-entry compression list holding only 0.
-            hello.q(1);
-            hello.q(0);
+            hello.WriteUInt8(1);
+            hello.WriteUInt8(0);
             ByteReader extensions = this.BuildExtensions();
             // The extensions length is written even when zero; the bytes follow only when there
             // are some.
-            hello.D(extensions.v());
-            if (extensions.v() > 0) {
-                hello.M(extensions.l());
+            hello.WriteUInt16(extensions.GetLength());
+            if (extensions.GetLength() > 0) {
+                hello.Write(extensions.ToArray());
             }
             return hello;
         }
@@ -239,15 +239,15 @@ namespace CloudStorage {
         /// 4 and inner 3. Any lengthSize other than 1 writes a two-byte inner length.
         /// </summary>
         private void WriteExtension(ByteReader output, int type, byte[] data, int lengthSize) {
-            output.D(type);
-            output.D(data.Length + lengthSize);
+            output.WriteUInt16(type);
+            output.WriteUInt16(data.Length + lengthSize);
             if (lengthSize == 1) {
-                output.q(data.Length);
+                output.WriteUInt8(data.Length);
             }
             else {
-                output.D(data.Length);
+                output.WriteUInt16(data.Length);
             }
-            output.M(data);
+            output.Write(data);
         }
 
         private ByteReader BuildExtensions() {
@@ -258,25 +258,25 @@ namespace CloudStorage {
             if (IsVersionFlagSet()) {
                 ByteReader versions = new ByteReader();
                 SupportedVersions.Clear();
-                versions.D(772);
+                versions.WriteUInt16(772);
                 SupportedVersions.Add(772);
                 if (this.IsSignatureFlagSet()) {
-                    versions.D(771);
+                    versions.WriteUInt16(771);
                     SupportedVersions.Add(771);
                 }
                 if (this.IsHashFlagSet()) {
-                    versions.D(770);
+                    versions.WriteUInt16(770);
                     SupportedVersions.Add(770);
                 }
                 if (this.IsCipherFlagSet()) {
-                    versions.D(769);
+                    versions.WriteUInt16(769);
                     SupportedVersions.Add(769);
                 }
                 if (this.IsKeyExchangeFlagSet()) {
-                    versions.D(768);
+                    versions.WriteUInt16(768);
                     SupportedVersions.Add(768);
                 }
-                this.WriteExtension(extensions, 43, versions.l(), 1);
+                this.WriteExtension(extensions, 43, versions.ToArray(), 1);
                 ByteReader groups = new ByteReader(), keyShares = new ByteReader();
                 string[] groupNames = StringUtil2.J(KeyExchangeGroups, ",", true, false);
                 KeyExchanges.Clear();
@@ -285,7 +285,7 @@ namespace CloudStorage {
                     string groupName = groupNames[index];
                     int groupId = HostNameMatcher.a(groupName);
                     KeyShareGroupIds.Add(groupId);
-                    groups.D(groupId);
+                    groups.WriteUInt16(groupId);
                     bool sendShare = PreferredKeyGroups.Contains(groupName);
                     // With iiw set, PreferredKeyGroups is ignored and only the group equal to
                     // SecurityContext.iix gets a key share.
@@ -305,10 +305,10 @@ namespace CloudStorage {
                         }
                         KeyExchanges.Add(keyExchange);
                         // Each share is a group id, a two-byte key length, then the key.
-                        keyShares.D(groupId);
+                        keyShares.WriteUInt16(groupId);
                         byte[] publicKey = keyExchange.ut();
-                        keyShares.D(publicKey.Length);
-                        keyShares.M(publicKey);
+                        keyShares.WriteUInt16(publicKey.Length);
+                        keyShares.Write(publicKey);
                         LogHexDump("send keyshare pbk", publicKey);
                         if (SecurityContext.iiw) {
                             // Stopping here also leaves every later group out of groups and
@@ -318,8 +318,8 @@ namespace CloudStorage {
                         }
                     }
                 }
-                this.WriteExtension(extensions, 10, groups.l(), 2);
-                this.WriteExtension(extensions, 51, keyShares.l(), 2);
+                this.WriteExtension(extensions, 10, groups.ToArray(), 2);
+                this.WriteExtension(extensions, 51, keyShares.ToArray(), 2);
                 // 44 is sent only with iiw set and SecurityContext.A present, as raw bytes behind
                 // a two-byte length.
                 if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.A != null) {
@@ -327,19 +327,19 @@ namespace CloudStorage {
                 }
                 ByteReader pskModes = new ByteReader();
                 // A single mode, value 1, behind a one-byte list length.
-                pskModes.q(1);
-                this.WriteExtension(extensions, 45, pskModes.l(), 1);
+                pskModes.WriteUInt8(1);
+                this.WriteExtension(extensions, 45, pskModes.ToArray(), 1);
             }
             if (IsIpAddress(ServerName)) {
                 byte[] hostBytes = StringUtil2.GetBytes(ServerName);
-                extensions.D(0);
+                extensions.WriteUInt16(0);
                 // Extension length is name + 1 (name type) + 2 (name length) + 2 (list length), so
                 // an 11-byte name gives 16, then 14 for the list.
-                extensions.D(hostBytes.Length + 1 + 2 + 2);
-                extensions.D(hostBytes.Length + 1 + 2);
-                extensions.q(0);
-                extensions.D(hostBytes.Length);
-                extensions.M(hostBytes);
+                extensions.WriteUInt16(hostBytes.Length + 1 + 2 + 2);
+                extensions.WriteUInt16(hostBytes.Length + 1 + 2);
+                extensions.WriteUInt8(0);
+                extensions.WriteUInt16(hostBytes.Length);
+                extensions.Write(hostBytes);
             }
             // With the version flag, the signature list comes from SignatureAlgorithms. Otherwise
             // the curve, point-format and SignatureAlgorithmsLegacy extensions are built instead.
@@ -347,9 +347,9 @@ namespace CloudStorage {
                 ByteReader schemes = new ByteReader();
                 string[] schemeNames = StringUtil2.J(SignatureAlgorithms, ",", true, false);
                 for (int index = 0; index < schemeNames.Length; index++) {
-                    schemes.D(HostNameMatcher.D(schemeNames[index]));
+                    schemes.WriteUInt16(HostNameMatcher.D(schemeNames[index]));
                 }
-                this.WriteExtension(extensions, 13, schemes.l(), 2);
+                this.WriteExtension(extensions, 13, schemes.ToArray(), 2);
             }
             else {
                 bool hasEccSuites = CipherSuiteNames.H(this.CipherSuites);
@@ -358,24 +358,24 @@ namespace CloudStorage {
                     string[] curveNames = StringUtil2.J(SupportedGroups, ",", true, false);
                     for (int index = 0; index < curveNames.Length; index++) {
                         int curveId = HostNameMatcher.a(curveNames[index]);
-                        curves.D(curveId);
+                        curves.WriteUInt16(curveId);
                     }
-                    this.WriteExtension(extensions, 10, curves.l(), 2);
-                    curves.dz();
+                    this.WriteExtension(extensions, 10, curves.ToArray(), 2);
+                    curves.ResetBuffer();
                     for (int index = 0; index < ClientHandshake.PointFormats.Length; index++) {
-                        curves.q(ClientHandshake.PointFormats[index]);
+                        curves.WriteUInt8(ClientHandshake.PointFormats[index]);
                     }
-                    this.WriteExtension(extensions, 11, curves.l(), 1);
+                    this.WriteExtension(extensions, 11, curves.ToArray(), 1);
                 }
                 if (this.IsSignatureFlagSet() && !StringUtil2.IsNullOrEmpty(SignatureAlgorithmsLegacy)) {
                     byte[] algorithms = ParseSignatureAlgorithmList(SignatureAlgorithmsLegacy);
                     if (algorithms.Length != 0) {
                         // Written by hand with a two-byte inner length. Nothing is sent when the
                         // parsed list is empty.
-                        extensions.D(13);
-                        extensions.D(algorithms.Length + 2);
-                        extensions.D(algorithms.Length);
-                        extensions.M(algorithms);
+                        extensions.WriteUInt16(13);
+                        extensions.WriteUInt16(algorithms.Length + 2);
+                        extensions.WriteUInt16(algorithms.Length);
+                        extensions.Write(algorithms);
                     }
                 }
             }
@@ -388,14 +388,14 @@ namespace CloudStorage {
                         if (protocols[index].Length > 255) {
                             continue;
                         }
-                        protocolList.H((byte) (protocols[index].Length & 255));
-                        protocolList.M(StringUtil2.Vu(protocols[index]));
+                        protocolList.WriteByte((byte) (protocols[index].Length & 255));
+                        protocolList.Write(StringUtil2.Vu(protocols[index]));
                     }
-                    byte[] protocolBytes = protocolList.l();
-                    extensions.D(16);
-                    extensions.D(protocolBytes.Length + 2);
-                    extensions.D(protocolBytes.Length);
-                    extensions.M(protocolBytes);
+                    byte[] protocolBytes = protocolList.ToArray();
+                    extensions.WriteUInt16(16);
+                    extensions.WriteUInt16(protocolBytes.Length + 2);
+                    extensions.WriteUInt16(protocolBytes.Length);
+                    extensions.Write(protocolBytes);
                 }
             }
             // Renegotiation info goes out only when the version flag is clear.
@@ -405,13 +405,13 @@ namespace CloudStorage {
             if (SendExtraExtension && QuicTransportParameters != null) {
                 // Written with the outer length only, so QuicTransportParameters must hold the
                 // body without an inner length.
-                extensions.D(57);
-                extensions.D(QuicTransportParameters.Length);
-                extensions.M(QuicTransportParameters);
+                extensions.WriteUInt16(57);
+                extensions.WriteUInt16(QuicTransportParameters.Length);
+                extensions.Write(QuicTransportParameters);
             }
             // ExtraExtensions are appended as is, so they must already carry their own type and
             // length headers.
-            if (ExtraExtensions != null && ExtraExtensions.Length != 0) extensions.M(ExtraExtensions);
+            if (ExtraExtensions != null && ExtraExtensions.Length != 0) extensions.Write(ExtraExtensions);
             return extensions;
         }
 
@@ -426,7 +426,7 @@ namespace CloudStorage {
         }
 
         private byte[] GetHandshakeBytes() {
-            return HandshakeMessages.l();
+            return HandshakeMessages.ToArray();
         }
 
         private byte[] ComputeVerifyData(TlsContext context, byte[] senderLabel, bool fromClient) {
@@ -463,13 +463,13 @@ namespace CloudStorage {
             System.Security.Cryptography.HashAlgorithm md5 = HashFactory.I("MD5");
             System.Security.Cryptography.HashAlgorithm sha1 = HashFactory.I("SHA1");
             ByteReader data = new ByteReader();
-            data.M(messages);
+            data.Write(messages);
             if (sender != null) {
-                data.M(sender);
+                data.Write(sender);
             }
-            data.M(masterSecret);
-            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.l(), CipherSuiteNames.ihl));
-            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.l(), CipherSuiteNames.ihm));
+            data.Write(masterSecret);
+            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.ihl));
+            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.ihm));
             return HostNameMatcher.C(md5Hash, sha1Hash);
         }
 
@@ -543,13 +543,13 @@ namespace CloudStorage {
                 }
             }
             ByteReader random = new ByteReader();
-            random.fu(MonotonicClock.v() / 1000L);
-            random.fI(28);
+            random.WriteUInt32(MonotonicClock.v() / 1000L);
+            random.WriteRandom(28);
             if (IsClient) {
-                context.C = random.l();
+                context.C = random.ToArray();
             }
             else {
-                context.iim = random.l();
+                context.iim = random.ToArray();
             }
             return context;
         }
@@ -567,10 +567,10 @@ namespace CloudStorage {
                 byte[] keyBlock = context.S(masterSecret, label, seed, 2 * (suite.p() + 4));
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientKey = reader.fj(suite.p());
-                byte[] serverKey = reader.fj(suite.p());
-                byte[] clientIv = reader.fj(4);
-                byte[] serverIv = reader.fj(4);
+                byte[] clientKey = reader.ReadBytes(suite.p());
+                byte[] serverKey = reader.ReadBytes(suite.p());
+                byte[] clientIv = reader.ReadBytes(4);
+                byte[] serverIv = reader.ReadBytes(4);
                 context.U(clientKey, CharsetHolder.awa);
                 context.b(serverKey, CharsetHolder.awa);
                 context.l(clientIv, serverIv);
@@ -581,12 +581,12 @@ namespace CloudStorage {
                 byte[] keyBlock = context.S(masterSecret, label, seed, 256);
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientMacKey = reader.fj(suite.T());
+                byte[] clientMacKey = reader.ReadBytes(suite.T());
                 LogHexDump("Client MAC Key", clientMacKey);
-                byte[] serverMacKey = reader.fj(suite.T());
+                byte[] serverMacKey = reader.ReadBytes(suite.T());
                 LogHexDump("Server MAC Key", serverMacKey);
-                byte[] clientKey = reader.fj(suite.p());
-                byte[] serverKey = reader.fj(suite.p());
+                byte[] clientKey = reader.ReadBytes(suite.p());
+                byte[] serverKey = reader.ReadBytes(suite.p());
                 // When fx() holds, final keys of length Y() are re-derived with the client random
                 // first. The IVs then come from a separate 2*x() block, not from the key block.
                 if (suite.fx()) {
@@ -595,8 +595,8 @@ namespace CloudStorage {
                     serverKey = context.S(serverKey, HostNameMatcher.e, seed, suite.Y());
                     reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.G, seed, 2 * suite.x()));
                 }
-                byte[] clientIv = reader.fj(suite.x());
-                byte[] serverIv = reader.fj(suite.x());
+                byte[] clientIv = reader.ReadBytes(suite.x());
+                byte[] serverIv = reader.ReadBytes(suite.x());
                 LogHexDump("Client Encryption Key", clientKey);
                 LogHexDump("Server Encryption Key", serverKey);
                 LogHexDump("Client IV", clientIv);
@@ -625,7 +625,7 @@ namespace CloudStorage {
         private void WriteEncryptedRecord(byte[] data, ByteReader output, long sequence, byte contentType) {
             // PreviousContext must be set; its c state is used to build the record.
             byte[] record = ProtectRecord(PreviousContext.c, data, 0, data.Length, sequence, contentType);
-            output.M(record);
+            output.Write(record);
         }
     }
 }

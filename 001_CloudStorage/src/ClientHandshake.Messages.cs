@@ -11,8 +11,8 @@ namespace CloudStorage
       // length plus the 4-byte header.
       while (Offset > 0)
       {
-        int recordPosition = Input.e();
-        int recordLength = Input.T(recordPosition + 1);
+        int recordPosition = Input.GetPosition();
+        int recordLength = Input.GetUInt24At(recordPosition + 1);
         int chunkLength = recordLength + 4;
         // When the message fills exactly the rest of the record, Input is passed as it is and no
         // copy is made.
@@ -26,7 +26,7 @@ namespace CloudStorage
         }
         else if (chunkLength < Offset)
         {
-          ByteReader chunk = new ByteReader(Input.fj(chunkLength));
+          ByteReader chunk = new ByteReader(Input.ReadBytes(chunkLength));
           await jz(chunk);
           bvb = null;
           Offset -= chunkLength;
@@ -35,7 +35,7 @@ namespace CloudStorage
         {
           // A message that runs past the record end is stored from its start, header included, so
           // it can be finished later.
-          bvb = Input.Y(recordPosition);
+          bvb = Input.CopyFrom(recordPosition);
           Offset = 0;
         }
       }
@@ -48,26 +48,26 @@ namespace CloudStorage
       int prefixLength = bul != null ? bul.Length : 0;
       ByteReader buffer = new ByteReader(prefixLength + payload.Length);
       if (prefixLength > 0)
-        buffer.M(bul);
-      buffer.M(payload);
-      buffer.M();
+        buffer.Write(bul);
+      buffer.Write(payload);
+      buffer.Rewind();
       // The loop needs more than the 4-byte header before it reads a length. A buffer holding
       // exactly a header with an empty body is carried over instead.
-      while (buffer.a() > 4)
+      while (buffer.GetRemaining() > 4)
       {
         // Each handshake message starts with a 1-byte type and a 3-byte big-endian body length, so
         // a complete message spans messageLength + 4 bytes.
-        int messageLength = StringUtil2.I(buffer.W(buffer.e() + 1, 3), 0, 3);
+        int messageLength = StringUtil2.I(buffer.CopyRange(buffer.GetPosition() + 1, 3), 0, 3);
         // A partial message stops the loop; its bytes stay in the buffer and are carried into the
         // next call.
-        if (buffer.a() < messageLength + 4)
+        if (buffer.GetRemaining() < messageLength + 4)
           break;
-        ByteReader chunk = new ByteReader(buffer.fj(messageLength + 4));
+        ByteReader chunk = new ByteReader(buffer.ReadBytes(messageLength + 4));
         await jz(chunk);
       }
       // Whatever is left over, possibly nothing, is kept as a prefix and placed in front of the
       // next payload.
-      bul = buffer.fj(buffer.a());
+      bul = buffer.ReadBytes(buffer.GetRemaining());
     }
 
     internal async Task t(ByteReader buffer, int messageLength)
@@ -76,7 +76,7 @@ namespace CloudStorage
       if (bun.iiw)
         await c(10, "HELLO_RETRY_REQUEST can only be sent once.");
       bun.iiw = true;
-      int suiteId = buffer.b();
+      int suiteId = buffer.ReadInt16();
       // The starting value of 2 counts the suite id that has already been read, so the total can
       // be checked against messageLength.
       int extensionsLength = 2;
@@ -123,9 +123,9 @@ namespace CloudStorage
 
     internal async Task jz(ByteReader buffer)
     {
-      int startPosition = buffer.e();
-      byte messageType = buffer.n();
-      int bodyLength = buffer.r();
+      int startPosition = buffer.GetPosition();
+      byte messageType = buffer.ReadUInt8();
+      int bodyLength = buffer.ReadUInt24();
       int bodyEnd = bodyLength + 4;
       switch (messageType)
       {
@@ -139,31 +139,31 @@ namespace CloudStorage
             bup = new ByteReader();
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvj)
-            cQ("ClientHello", buffer.W(startPosition, bodyEnd));
+            cQ("ClientHello", buffer.CopyRange(startPosition, bodyEnd));
           await Q(buffer, bodyLength);
           break;
         case 2:
           if (bvj)
-            cQ("ServerHello", buffer.W(startPosition, bodyEnd));
+            cQ("ServerHello", buffer.CopyRange(startPosition, bodyEnd));
           j(messageType, buffer, startPosition, bodyEnd);
           await x(buffer, bodyLength);
           break;
         case 4:
           if (bvj)
-            cQ("NEW_SESSION_TICKET", buffer.W(startPosition, bodyEnd));
+            cQ("NEW_SESSION_TICKET", buffer.CopyRange(startPosition, bodyEnd));
           int parsedLength = jL(buffer);
           if (parsedLength != bodyLength)
             await c(50, "Invalid NEW_SESSION_TICKET length.");
           break;
         case 6:
           if (bvj)
-            cQ("Tls_1_3_HELLO_RETRY_REQUEST", buffer.W(startPosition, bodyEnd));
+            cQ("Tls_1_3_HELLO_RETRY_REQUEST", buffer.CopyRange(startPosition, bodyEnd));
           j(messageType, buffer, startPosition, bodyEnd);
           await t(buffer, bodyLength);
           break;
         case 8:
           if (bvj)
-            cQ("EncryptedExtensions", buffer.W(startPosition, bodyEnd));
+            cQ("EncryptedExtensions", buffer.CopyRange(startPosition, bodyEnd));
           j(messageType, buffer, startPosition, bodyEnd);
           int encryptedLength = await jB(buffer);
           if (encryptedLength != bodyLength)
@@ -171,7 +171,7 @@ namespace CloudStorage
           break;
         case 11:
           if (bvj)
-            cQ("CERTIFICATE", buffer.W(startPosition, bodyEnd));
+            cQ("CERTIFICATE", buffer.CopyRange(startPosition, bodyEnd));
           j(messageType, buffer, startPosition, bodyEnd);
           await g(buffer, bodyLength);
           break;
@@ -192,7 +192,7 @@ namespace CloudStorage
           break;
         case 15:
           if (bvj)
-            cQ("CERTIFICATE_VERIFY", buffer.W(startPosition, bodyEnd));
+            cQ("CERTIFICATE_VERIFY", buffer.CopyRange(startPosition, bodyEnd));
           // The message is verified first and only then added to the transcript. This ordering is
           // also used for type 20.
           await e(buffer, bodyLength);
@@ -205,7 +205,7 @@ namespace CloudStorage
           break;
         case 20:
           if (bvj)
-            cQ("FINISHED", buffer.W(startPosition, bodyEnd));
+            cQ("FINISHED", buffer.CopyRange(startPosition, bodyEnd));
           await cL(buffer, bodyLength);
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvp)

@@ -24,29 +24,29 @@ namespace CloudStorage
             // certificate list. The field is read only to move past it.
             if (bvp)
             {
-                int entryCount = reader.n();
+                int entryCount = reader.ReadUInt8();
                 bytesRead++;
-                byte[] keyData = reader.fj(entryCount);
+                byte[] keyData = reader.ReadBytes(entryCount);
                 bytesRead += entryCount;
             }
             ObjectList2 certificateList = new ObjectList2();
-            int totalLength = reader.r();
+            int totalLength = reader.ReadUInt24();
             bytesRead += 3;
             int consumed = 0;
             // Each entry costs a 3-byte length plus its bytes; with bvp it also has a 2-byte
             // extensions block. A zero-length entry adds only 3 to consumed.
             while (consumed < totalLength)
             {
-                int certLength = reader.r();
+                int certLength = reader.ReadUInt24();
                 consumed += 3;
                 if (certLength > 0)
                 {
-                    byte[] certBytes = reader.fj(certLength);
+                    byte[] certBytes = reader.ReadBytes(certLength);
                     certificateList.Add(certBytes);
                     consumed += certLength;
                     if (bvp)
                     {
-                        int contentLength = reader.b();
+                        int contentLength = reader.ReadInt16();
                         consumed += 2;
                         if (contentLength > 0)
                         {
@@ -102,7 +102,7 @@ namespace CloudStorage
             string sigAlgName = "";
             if (bun.ut() || bun.uE())
             {
-                int sigScheme = reader.b();
+                int sigScheme = reader.ReadInt16();
                 if (bun.uE())
                     bun.iiu = sigScheme;
                 else
@@ -110,7 +110,7 @@ namespace CloudStorage
                 if (bvj)
                     Iz("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
             }
-            byte[] signature = reader.fj(reader.b());
+            byte[] signature = reader.ReadBytes(reader.ReadInt16());
             cQ("signature", signature);
             byte[] handshakeData = pt();
             cQ("data for h2 : hsMessages", handshakeData);
@@ -196,15 +196,15 @@ namespace CloudStorage
             }
             // The request context length is a single byte, so remainingLength drops by one plus
             // that length.
-            byte extensionsLength = reader.n();
+            byte extensionsLength = reader.ReadUInt8();
             remainingLength--;
-            bun.iiv = reader.fj(extensionsLength);
+            bun.iiv = reader.ReadBytes(extensionsLength);
             remainingLength -= extensionsLength;
             ByteReader extensionReader = new ByteReader();
             while (remainingLength > 0)
             {
-                int extensionDataLength = reader.b();
-                extensionReader.C(reader.fj(extensionDataLength));
+                int extensionDataLength = reader.ReadInt16();
+                extensionReader.SetBuffer(reader.ReadBytes(extensionDataLength));
                 // Each extension removes its 2-byte length and its body; a negative result means
                 // the declared sizes overran the message.
                 remainingLength = remainingLength - 2 - extensionDataLength;
@@ -215,13 +215,13 @@ namespace CloudStorage
                 }
                 // The first two bytes of the extension body are its type, so this value is the
                 // type and not a list length.
-                int schemeListLength = extensionReader.b();
+                int schemeListLength = extensionReader.ReadInt16();
                 int extensionType = schemeListLength;
                 if (extensionType == 13)
                 {
                     // The inner list length must equal the bytes left in the extension; otherwise
                     // the scheme list is rejected.
-                    if (extensionReader.b() != extensionReader.a())
+                    if (extensionReader.ReadInt16() != extensionReader.GetRemaining())
                     {
                         await c(40, "Invalid signature schemes: bad length.");
                         return;
@@ -280,27 +280,27 @@ namespace CloudStorage
             }
 
             // Only a one-byte count is read, so the mask has no effect and count is at most 255.
-            int count = reader.n() & 65535;
+            int count = reader.ReadUInt8() & 65535;
             int[] schemes = new int[count];
             for (int schemeIndex = 0; schemeIndex < count; schemeIndex++)
             {
-                schemes[schemeIndex] = reader.n();
+                schemes[schemeIndex] = reader.ReadUInt8();
             }
-            int extensionLength = reader.b();
-            reader.fj(extensionLength);
+            int extensionLength = reader.ReadInt16();
+            reader.ReadBytes(extensionLength);
             bun.x = true;
         }
 
         public async global::System.Threading.Tasks.Task OnServerEcdhKeyExchange(ByteReader reader, int index)
         {
             HandshakeHashContext group = HandshakeHashContext.W();
-            int startPosition = reader.e();
-            byte curveType = reader.n();
+            int startPosition = reader.GetPosition();
+            byte curveType = reader.ReadUInt8();
             if (curveType == 3)
             {
-                int namedCurve = reader.b() & 65535;
+                int namedCurve = reader.ReadInt16() & 65535;
                 jE("Selected Group: " + HostNameMatcher.l(namedCurve));
-                byte[] pointBytes = reader.fj(reader.n() & 255);
+                byte[] pointBytes = reader.ReadBytes(reader.ReadUInt8() & 255);
                 EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
                 ecParams.C(namedCurve, false);
                 ecParams.uj(pointBytes);
@@ -313,20 +313,20 @@ namespace CloudStorage
             }
             // The signed parameters are exactly the bytes from the curve type through the point,
             // so the span is measured before the signature fields are read.
-            int endPosition = reader.e();
+            int endPosition = reader.GetPosition();
             int length = endPosition - startPosition;
-            byte[] publicKey = reader.W(startPosition, length);
+            byte[] publicKey = reader.CopyRange(startPosition, length);
             if (!bun.iir.J.fp())
             {
                 bool useSha2 = false;
                 string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
                 if (bun.ut())
                 {
-                    int hashValue = reader.n();
+                    int hashValue = reader.ReadUInt8();
                     // Packs the hash byte (high) and signature byte (low) into one code; e.g. 0x08
                     // then 0x04 gives 0x0804 = 2052. Codes with high byte 0x08 are TLS 1.3 style
                     // schemes, not hash/signature pairs.
-                    int sigAlgCode = (hashValue << 8) | reader.n();
+                    int sigAlgCode = (hashValue << 8) | reader.ReadUInt8();
                     // Bytes 2 to 6 are TLS 1.2 hash identifiers and take precedence; an 0x08xx
                     // code only reaches the later branches because 8 matches none of them.
                     if (hashValue == 2)
@@ -370,10 +370,10 @@ namespace CloudStorage
         public async global::System.Threading.Tasks.Task OnServerDhKeyExchange(ByteReader reader, int index)
         {
             HandshakeHashContext dhParams = HandshakeHashContext.H();
-            int startPosition = reader.e();
-            dhParams.e(reader.fj(reader.b()));
-            dhParams.v(reader.fj(reader.b()));
-            dhParams.uj(reader.fj(reader.b()));
+            int startPosition = reader.GetPosition();
+            dhParams.e(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.v(reader.ReadBytes(reader.ReadInt16()));
+            dhParams.uj(reader.ReadBytes(reader.ReadInt16()));
             // p is a byte array, so Length * 8 is its bit size; e.g. 128 bytes gives 1024 bits,
             // which passes. bvg skips the check.
             if (!bvg && dhParams.p().Length * 8 < 1024)
@@ -382,17 +382,17 @@ namespace CloudStorage
                 await cM(2, 47);
                 throw new ApiException(286, "Received a weak ephemeral Diffie-Hellman key (less than 1024 bits) in Server Key Exchange handshake message.");
             }
-            int endPosition = reader.e();
+            int endPosition = reader.GetPosition();
             // Likewise covers p, g and Ys only; the signature fields that follow are excluded from
             // the bytes passed to S.
             int length = endPosition - startPosition;
-            byte[] signature = reader.W(startPosition, length);
+            byte[] signature = reader.CopyRange(startPosition, length);
             if (!bun.iir.J.fp())
             {
                 string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
                 if (bun.ut())
                 {
-                    int hashCode = reader.b();
+                    int hashCode = reader.ReadInt16();
                     // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio
                     // is 2, before the explicit code overrides it.
                     if (bun.iir.J.fO())

@@ -5,16 +5,16 @@ namespace CloudStorage {
 			ByteReader buffer = new ByteReader();
 			// In state 20 the record is passed through raw, with no decryption or routing.
 			if (this.buo == 20) {
-				await this.j(fragment.I(), 0, fragment.v());
+				await this.j(fragment.GetArray(), 0, fragment.GetLength());
 				return;
 			}
-			byte type = fragment.l(0);
+			byte type = fragment.GetByteAt(0);
 			if (this.bum != null && this.bum.Vk()) {
 				if (!this.bvp || type == 23) {
 					if (this.bvk) {
 						// The record bytes are copied before decryption, so line 37 can be given
 						// the original form.
-						buffer.M(record.l());
+						buffer.Write(record.ToArray());
 					}
 					fragment = await this.jw(fragment);
 				}
@@ -24,19 +24,19 @@ namespace CloudStorage {
 			int limit = this.bum != null ? this.bum.iij : (this.bun != null ? this.bun.iij : this.CO());
 			int index = 0;
 			if (this.bvb != null) {
-				byte[] bytes = HostNameMatcher.C(this.bvb, fragment.Y(5));
+				byte[] bytes = HostNameMatcher.C(this.bvb, fragment.CopyFrom(5));
 				fragment = new ByteReader(bytes);
 				type = 22;
 				index = bytes.Length;
 				// bvb is cleared so it is applied to one record only.
 				this.bvb = null;
 			} else {
-				type = fragment.n();
-				limit = fragment.b();
-				index = fragment.b();
+				type = fragment.ReadUInt8();
+				limit = fragment.ReadInt16();
+				index = fragment.ReadInt16();
 			}
 			if (this.bvk) {
-				this.E(fragment, buffer.v() > 0 ? buffer : null, false);
+				this.E(fragment, buffer.GetLength() > 0 ? buffer : null, false);
 			}
 			switch (type) {
 			case 22:
@@ -66,10 +66,10 @@ namespace CloudStorage {
 			}
 		}
 		async System.Threading.Tasks.Task Ssl2HandshakeStateMachine(ByteReader record) {
-			record.M();
+			record.Rewind();
 			// The top bit of the two-byte header is cleared. Only the low 15 bits give the length.
-			int length = record.b() & 32767;
-			byte messageType = record.n();
+			int length = record.ReadInt16() & 32767;
+			byte messageType = record.ReadUInt8();
 			// Only message type 1 in this old-style framing is handled. Anything else fails.
 			if (messageType != 1) {
 				throw new ApiException(278, "SSL 2.0 not supported");
@@ -80,9 +80,9 @@ namespace CloudStorage {
 		}
 		async System.Threading.Tasks.Task<ByteReader> RecordDecryptStateMachine(ByteReader input) {
 			ByteReader output = new ByteReader();
-			byte contentType = input.n();
-			short version = input.b();
-			int length = input.b();
+			byte contentType = input.ReadUInt8();
+			short version = input.ReadInt16();
+			int length = input.ReadInt16();
 			if (this.bum.iir.J.fE()) {
 				ByteReader nonce = new ByteReader();
 				ByteReader additionalData = new ByteReader();
@@ -96,14 +96,14 @@ namespace CloudStorage {
 					}
 					byte[] iv = this.bum.iir.W();
 					long sequence = this.bum.iir.S();
-					nonce.M(this.L(iv, sequence));
+					nonce.Write(this.L(iv, sequence));
 					// Everything left before the trailing tag is ciphertext. The tag is read after
 					// it, so the order of these two reads matters.
-					encrypted = input.fj(input.a() - this.bum.iir.J.D());
-					tag = input.fj(this.bum.iir.J.D());
-					additionalData.H(contentType);
-					additionalData.fC(version);
-					additionalData.D(length);
+					encrypted = input.ReadBytes(input.GetRemaining() - this.bum.iir.J.D());
+					tag = input.ReadBytes(this.bum.iir.J.D());
+					additionalData.WriteByte(contentType);
+					additionalData.WriteInt16(version);
+					additionalData.WriteUInt16(length);
 				} else {
 					// The record must hold the 8-byte explicit nonce plus the tag, or the lengths
 					// computed below would go negative.
@@ -112,26 +112,26 @@ namespace CloudStorage {
 						throw new ApiException(286, "AEAD encrypted packet is too short.");
 					}
 					long sequence = this.bum.iir.S();
-					byte[] explicitNonce = input.fj(8);
+					byte[] explicitNonce = input.ReadBytes(8);
 					// Example: a 40-byte record with a 16-byte tag leaves 40 - 8 - 16 = 16 bytes
 					// of ciphertext.
 					int dataLength = length - 8 - this.bum.iir.J.D();
-					nonce.M(this.bum.iir.J.H());
-					nonce.M(explicitNonce);
-					additionalData.fl(sequence);
-					additionalData.H(contentType);
-					additionalData.fC(version);
-					additionalData.D(dataLength);
-					encrypted = input.fj(dataLength);
-					tag = input.fj(this.bum.iir.J.D());
+					nonce.Write(this.bum.iir.J.H());
+					nonce.Write(explicitNonce);
+					additionalData.WriteUInt64(sequence);
+					additionalData.WriteByte(contentType);
+					additionalData.WriteInt16(version);
+					additionalData.WriteUInt16(dataLength);
+					encrypted = input.ReadBytes(dataLength);
+					tag = input.ReadBytes(this.bum.iir.J.D());
 				}
 				try {
 					// Nonce, additional data and tag must be set before the decrypt call on line
 					// 124.
-					this.bum.iir.J.W(nonce.l(), additionalData.l(), tag);
+					this.bum.iir.J.W(nonce.ToArray(), additionalData.ToArray(), tag);
 					if (this.bvj) {
-						this.cQ("AEAD decrypt Nonce", nonce.l());
-						this.cQ("AEAD decrypt additional_data", additionalData.l());
+						this.cQ("AEAD decrypt Nonce", nonce.ToArray());
+						this.cQ("AEAD decrypt additional_data", additionalData.ToArray());
 						this.cQ("AEAD decrypt tag", tag);
 						this.cQ("AEAD encrypt Key", this.bum.iir.J.q());
 						this.cQ("AEAD encrypted data", encrypted);
@@ -154,14 +154,14 @@ namespace CloudStorage {
 							this.Iz(string.Concat("Data realContentType:", realContentType.ToString()));
 						}
 						plain = StringUtil2.U(plain, 0, plain.Length - padding - 1);
-						output.H(realContentType);
+						output.WriteByte(realContentType);
 					} else {
-						output.H(contentType);
+						output.WriteByte(contentType);
 					}
-					output.fC(version);
+					output.WriteInt16(version);
 					this.cQ("AEAD decrypted plaintext", plain);
-					output.D(plain.Length);
-					output.M(plain);
+					output.WriteUInt16(plain.Length);
+					output.Write(plain);
 				} catch (System.Exception exception) {
 					if (this.bvj) {
 						this.Iz(string.Concat("AEAD decrypt failed. (", ApiException.b(exception), ")"));
@@ -170,9 +170,9 @@ namespace CloudStorage {
 					throw new ApiException(286, "AEAD decrypt failed.");
 				}
 			} else {
-				output.H(contentType);
-				output.fC(version);
-				byte[] encrypted = input.fj(length);
+				output.WriteByte(contentType);
+				output.WriteInt16(version);
+				byte[] encrypted = input.ReadBytes(length);
 				this.cQ("Encrypted data", encrypted);
 				byte[] decrypted = this.bum.iir.J.b(encrypted);
 				this.cQ("Decrypted data", decrypted);
@@ -228,10 +228,10 @@ namespace CloudStorage {
 					await this.cM(2, 20);
 					throw new ApiException(286, "Invalid MAC found in encrypted packet");
 				}
-				output.D(dataEnd - start);
-				output.c(decrypted, start, dataEnd - start);
+				output.WriteUInt16(dataEnd - start);
+				output.Write(decrypted, start, dataEnd - start);
 			}
-			output.M();
+			output.Rewind();
 			return output;
 		}
 		async System.Threading.Tasks.Task FragmentSendStateMachine(ByteReader input) {
@@ -240,8 +240,8 @@ namespace CloudStorage {
 			while (more) {
 				ByteReader fragment = this.Y(input, offset);
 				// A null or empty fragment ends the loop.
-				if (fragment != null && fragment.v() != 0) {
-					offset += fragment.v();
+				if (fragment != null && fragment.GetLength() != 0) {
+					offset += fragment.GetLength();
 					await this.ju(fragment);
 				} else {
 					more = false;
@@ -253,17 +253,17 @@ namespace CloudStorage {
 				return;
 			}
 			int written = 0;
-			int offset = buffer.e();
-			byte[] bytes = buffer.I();
+			int offset = buffer.GetPosition();
+			byte[] bytes = buffer.GetArray();
 			if (this.bva != null) {
 				written = await this.j(this.bva, 0, this.bva.Length);
 				if (written < this.bva.Length) {
 					// Older unsent bytes go first and the new data is appended after them, so the
 					// byte order on the wire is kept.
 					ByteReader pending = new ByteReader(this.bva.Length - written + count);
-					pending.c(this.bva, written, this.bva.Length - written);
-					pending.c(bytes, offset, count);
-					this.bva = pending.I();
+					pending.Write(this.bva, written, this.bva.Length - written);
+					pending.Write(bytes, offset, count);
+					this.bva = pending.GetArray();
 					return;
 				}
 			}
@@ -287,8 +287,8 @@ namespace CloudStorage {
 			}
 		}
 		async System.Threading.Tasks.Task AlertHandlingStateMachine(ByteReader input) {
-			byte level = input.n();
-			byte description = input.n();
+			byte level = input.ReadUInt8();
+			byte description = input.ReadUInt8();
 			string alertName = HostNameMatcher.l((int)description, this.bvp);
 			if (this.bvp && description == 1) {
 				this.jT(input);

@@ -17,12 +17,12 @@ namespace CloudStorage {
 		private byte[] BuildAeadRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
 			// Reserves 13 bytes ahead of the payload for the fields written before it.
 			ByteReader record = new ByteReader(13 + length);
-			record.fl(sequence);
-			record.H((byte)(contentType));
-			record.fC(PreviousContext.iij);
-			record.D(length);
-			record.c(data, offset, length);
-			return (context.J.x(record.l()));
+			record.WriteUInt64(sequence);
+			record.WriteByte((byte)(contentType));
+			record.WriteInt16(PreviousContext.iij);
+			record.WriteUInt16(length);
+			record.Write(data, offset, length);
+			return (context.J.x(record.ToArray()));
 		}
 
 		private byte[] BuildMacRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
@@ -33,14 +33,14 @@ namespace CloudStorage {
 			// sequence, 1 for the type, 2 for the length, then the data. A 20-byte secret, 40-byte
 			// pad and 100 data bytes give 171.
 			ByteReader input = new ByteReader((secret.Length + 8 + 1 + 2 + length + (innerPad.Length)));
-			input.M(secret);
-			input.M(innerPad);
-			input.fl(sequence);
-			input.H((byte)(contentType));
-			input.D(length);
-			input.c(data, offset, length);
+			input.Write(secret);
+			input.Write(innerPad);
+			input.WriteUInt64(sequence);
+			input.WriteByte((byte)(contentType));
+			input.WriteUInt16(length);
+			input.Write(data, offset, length);
 			string hashName = suite.fI();
-			byte[] innerHash = ComputeHashBytes(hashName, input.l());
+			byte[] innerHash = ComputeHashBytes(hashName, input.ToArray());
 			byte[] outerInput = HostNameMatcher.K(secret, suite.fv(), innerHash);
 			return (ComputeHashBytes(hashName, outerInput));
 		}
@@ -304,8 +304,8 @@ namespace CloudStorage {
 
 		internal void LogRecord(ByteReader record, ByteReader encrypted, bool outgoing) {  
 			if (!(allowResumption)) return;
-			byte[] plain = record.l();
-			byte[] raw = encrypted != null ? encrypted.l() : CharsetHolder.awa;
+			byte[] plain = record.ToArray();
+			byte[] raw = encrypted != null ? encrypted.ToArray() : CharsetHolder.awa;
 			TextBuffer2 output = new TextBuffer2();
 			TextBuffer2 description = new TextBuffer2();
 
@@ -475,9 +475,9 @@ namespace CloudStorage {
 			int totalLength = pendingInput != null ? pendingInput.Length : 0;
 			ByteReader buffer = new ByteReader((totalLength + length));
 			if (totalLength > 0) {
-				buffer.M(pendingInput);
+				buffer.Write(pendingInput);
 			}
-			buffer.c(data, offset, length);
+			buffer.Write(data, offset, length);
 			try {
 				await ProcessFinishedAsync(buffer);
 			} catch (Exception caughtError) {

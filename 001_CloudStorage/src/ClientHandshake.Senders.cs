@@ -24,8 +24,8 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						Message = new ByteReader(2);
-						Message.q(Level);
-						Message.q(Description);
+						Message.WriteUInt8(Level);
+						Message.WriteUInt8(Description);
 						// The record version comes from the pending context when one exists, and
 						// otherwise from the active one. An alert can therefore go out before any
 						// pending context has been set up.
@@ -166,26 +166,26 @@ namespace CloudStorage {
 						// A null context is written as length 0 with no bytes. It is never written
 						// as a missing field.
 						this.SigAlgsLength = this.Owner.bun.iiv != null ? this.Owner.bun.iiv.Length : 0;
-						Message.q(this.SigAlgsLength);
-						if (this.SigAlgsLength > 0) Message.M(this.Owner.bun.iiv);
+						Message.WriteUInt8(this.SigAlgsLength);
+						if (this.SigAlgsLength > 0) Message.Write(this.Owner.bun.iiv);
 						ListMessage = new ByteReader();
 						// 13 is the extension type. The two lengths that follow differ by the
 						// two-byte inner length field. With 3 names, for example, the outer length
 						// is 8 and the list length is 6.
-						ListMessage.D(13);
+						ListMessage.WriteUInt16(13);
 						AlgorithmNames = StringUtil2.J(this.Owner.bvr, ",", true, false);
-						ListMessage.D(AlgorithmNames.Length * 2 + 2);
-						ListMessage.D(AlgorithmNames.Length * 2);
+						ListMessage.WriteUInt16(AlgorithmNames.Length * 2 + 2);
+						ListMessage.WriteUInt16(AlgorithmNames.Length * 2);
 						Index = 0;
 						for (; Index < AlgorithmNames.Length; Index++) {
 							// Each name maps to a two-byte code. The lengths above assume exactly
 							// two bytes per name.
-							ListMessage.D(HostNameMatcher.D(AlgorithmNames[Index]));
+							ListMessage.WriteUInt16(HostNameMatcher.D(AlgorithmNames[Index]));
 						}
 						// The extension block gets its own two-byte length, written before the
 						// block itself.
-						Message.D(ListMessage.v());
-						Message.M(ListMessage.l());
+						Message.WriteUInt16(ListMessage.GetLength());
+						Message.Write(ListMessage.ToArray());
 						awaiter = this.Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -252,15 +252,15 @@ namespace CloudStorage {
 						Generator = this.HashContext.r();
 						PublicKey = CryptoUtils.F(this.HashContext.uc());
 						ParamsMessage = new ByteReader(Prime.Length + Generator.Length + PublicKey.Length + 6);
-						ParamsMessage.D(Prime.Length);
-						ParamsMessage.M(Prime);
-						ParamsMessage.D(Generator.Length);
-						ParamsMessage.M(Generator);
-						ParamsMessage.D(PublicKey.Length);
-						ParamsMessage.M(PublicKey);
-						ParamsBytes = ParamsMessage.l();
+						ParamsMessage.WriteUInt16(Prime.Length);
+						ParamsMessage.Write(Prime);
+						ParamsMessage.WriteUInt16(Generator.Length);
+						ParamsMessage.Write(Generator);
+						ParamsMessage.WriteUInt16(PublicKey.Length);
+						ParamsMessage.Write(PublicKey);
+						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
-						Message.M(ParamsBytes);
+						Message.Write(ParamsBytes);
 						// Suites for which fp holds send the parameters unsigned.
 						if (!Owner.bun.iir.J.fp()) {
 							UseMd5Sha1 = Owner.bun.iir.J.fO();
@@ -278,14 +278,14 @@ namespace CloudStorage {
 									SigHashName = "sha384";
 									HashName = "SHA384";
 								}
-								Message.M(ClientHandshake.IO(string.Concat(SigHashName, UseMd5Sha1 ? "-rsa" : "-dsa")));
+								Message.Write(ClientHandshake.IO(string.Concat(SigHashName, UseMd5Sha1 ? "-rsa" : "-dsa")));
 								SigHashName = null;
 							}
 							// The signature covers exactly the encoded parameter bytes, not the
 							// handshake header.
 							Signature = Owner.ct(ParamsBytes, HashName);
-							Message.D(Signature.Length);
-							Message.M(Signature);
+							Message.WriteUInt16(Signature.Length);
+							Message.Write(Signature);
 							HashName = null;
 							Signature = null;
 						}
@@ -365,13 +365,13 @@ namespace CloudStorage {
 						// the matching private key is available to decrypt the reply.
 						Owner.bun.v(RsaParams);
 						ParamsMessage = new ByteReader(Modulus.Length + Exponent.Length + 4);
-						ParamsMessage.D(Modulus.Length);
-						ParamsMessage.M(Modulus);
-						ParamsMessage.D(Exponent.Length);
-						ParamsMessage.M(Exponent);
-						ParamsBytes = ParamsMessage.l();
+						ParamsMessage.WriteUInt16(Modulus.Length);
+						ParamsMessage.Write(Modulus);
+						ParamsMessage.WriteUInt16(Exponent.Length);
+						ParamsMessage.Write(Exponent);
+						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
-						Message.M(ParamsBytes);
+						Message.Write(ParamsBytes);
 						UseMd5Sha1 = Owner.bun.iir.J.fO();
 						HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
 						if (Owner.bun.ut()) {
@@ -384,12 +384,12 @@ namespace CloudStorage {
 								SigHashName = "sha384";
 								HashName = "SHA384";
 							}
-							Message.M(ClientHandshake.IO(string.Concat(SigHashName, UseMd5Sha1 ? "-rsa" : "-dsa")));
+							Message.Write(ClientHandshake.IO(string.Concat(SigHashName, UseMd5Sha1 ? "-rsa" : "-dsa")));
 							SigHashName = null;
 						}
 						Signature = Owner.ct(ParamsBytes, HashName);
-						Message.D(Signature.Length);
-						Message.M(Signature);
+						Message.WriteUInt16(Signature.Length);
+						Message.Write(Signature);
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -444,13 +444,13 @@ namespace CloudStorage {
 					if (state != 0) {
 						Message = Owner.ja(13);
 						// A one-byte count of 2, followed by the two one-byte type codes 1 and 2.
-						Message.q(2);
-						Message.q(1);
-						Message.q(2);
+						Message.WriteUInt8(2);
+						Message.WriteUInt8(1);
+						Message.WriteUInt8(2);
 						if (Owner.bun.ut()) {
 							Bytes = ClientHandshake.IO("sha256-rsa,sha1-dsa");
-							Message.D(Bytes.Length);
-							Message.M(Bytes);
+							Message.WriteUInt16(Bytes.Length);
+							Message.Write(Bytes);
 							Bytes = null;
 						}
 
@@ -458,8 +458,8 @@ namespace CloudStorage {
 						CaList = CaSource.x();
 						// Remembers where the two-byte total length sits. A zero is written there
 						// first and patched once the list has been sized.
-						LengthOffset = Message.e();
-						Message.D(0);
+						LengthOffset = Message.GetPosition();
+						Message.WriteUInt16(0);
 						TotalLength = 0;
 						Index = 0;
 						for (; Index < CaList.Count; CaBytes = null, Index++) {
@@ -468,18 +468,18 @@ namespace CloudStorage {
 							// bytes, counting its two-byte length. For example, at offset 16000 a
 							// 400-byte entry needs 16402, so the list ends there. Later entries
 							// are dropped rather than split.
-							if (Message.e() + CaBytes.Length + 2 > 0x4000) {
+							if (Message.GetPosition() + CaBytes.Length + 2 > 0x4000) {
 								Owner.jE("CA certificates list exceeds 16K. The list will be truncated.");
 								break;
 							}
 
-							Message.D(CaBytes.Length);
-							Message.M(CaBytes);
+							Message.WriteUInt16(CaBytes.Length);
+							Message.Write(CaBytes);
 							TotalLength += CaBytes.Length + 2;
 						}
 						// Backpatches the total. This is the sum of each entry plus its two-byte
 						// prefix, for the entries that were actually written.
-						Message.X(LengthOffset, TotalLength);
+						Message.SetUInt16At(LengthOffset, TotalLength);
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -530,7 +530,7 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						Message = new ByteReader();
-						Message.q(1);
+						Message.WriteUInt8(1);
 						awaiter = this.Owner.x((byte)20, this.Owner.bun.iij, this.Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -714,7 +714,7 @@ namespace CloudStorage {
 						VerifyData = HashSource.l(true);
 						Message = Owner.ja(20);
 						Owner.bvz = Owner.f(HashSource, VerifyData, true);
-						Message.M(Owner.bvz);
+						Message.Write(Owner.bvz);
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -770,14 +770,14 @@ namespace CloudStorage {
 						// When bvp holds, a one-byte-length context comes first, and each
 						// certificate is followed by a two-byte zero.
 						if (Owner.bvp) {
-							Message.q(Owner.bun.iiv == null ? 0 : Owner.bun.iiv.Length);
+							Message.WriteUInt8(Owner.bun.iiv == null ? 0 : Owner.bun.iiv.Length);
 							if (Owner.bun.iiv != null) {
-								Message.M(Owner.bun.iiv);
+								Message.Write(Owner.bun.iiv);
 							}
 						}
 
 						if (Owner.bur == null) {
-							Message.ff(0);
+							Message.WriteUInt24(0);
 							if (Owner.bun.M && Owner.bun.x) {
 								Owner.jE("Client certificate is not specified.");
 							}
@@ -808,19 +808,19 @@ namespace CloudStorage {
 								// Null or empty encodings are skipped and add nothing to the
 								// length.
 								if (CertBytes != null && CertBytes.Length != 0) {
-									ChainMessage.ff(CertBytes.Length);
-									ChainMessage.M(CertBytes);
+									ChainMessage.WriteUInt24(CertBytes.Length);
+									ChainMessage.Write(CertBytes);
 									if (Owner.bvp) {
 										ZeroLength = 0;
-										ChainMessage.D(ZeroLength);
+										ChainMessage.WriteUInt16(ZeroLength);
 									}
 								}
 							}
 
 							// The list length is written in front of the collected entries. The
 							// bytes are copied using the measured length.
-							Message.ff(ChainMessage.v());
-							Message.c(ChainMessage.I(), 0, ChainMessage.v());
+							Message.WriteUInt24(ChainMessage.GetLength());
+							Message.Write(ChainMessage.GetArray(), 0, ChainMessage.GetLength());
 							ChainMessage = null;
 							Chain = null;
 						}
@@ -884,13 +884,13 @@ namespace CloudStorage {
 						ParamsMessage = new ByteReader();
 						// Curve type 3, then a two-byte curve id, then the point with a one-byte
 						// length. This layout limits the point to 255 bytes.
-						ParamsMessage.q(3);
-						ParamsMessage.D(EcdhParams.D());
-						ParamsMessage.q(PublicKey.Length);
-						ParamsMessage.M(PublicKey);
-						ParamsBytes = ParamsMessage.l();
+						ParamsMessage.WriteUInt8(3);
+						ParamsMessage.WriteUInt16(EcdhParams.D());
+						ParamsMessage.WriteUInt8(PublicKey.Length);
+						ParamsMessage.Write(PublicKey);
+						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
-						Message.M(ParamsBytes);
+						Message.Write(ParamsBytes);
 						// Suites for which fp holds skip the signature. Otherwise MD5SHA1 is used
 						// unless ut holds.
 						if (!Owner.bun.iir.J.fp()) {
@@ -913,12 +913,12 @@ namespace CloudStorage {
 								// The signature code is 3 for suite type 11 and 1 for all others.
 								// These two bytes go before the signature length.
 								if (Owner.bun.iir.J.M() == 11) SigAlg = 3; else SigAlg = 1;
-								Message.q(HashAlg);
-								Message.q(SigAlg);
+								Message.WriteUInt8(HashAlg);
+								Message.WriteUInt8(SigAlg);
 							}
 							Signature = Owner.ct(ParamsBytes, HashName);
-							Message.D(Signature.Length);
-							Message.M(Signature);
+							Message.WriteUInt16(Signature.Length);
+							Message.Write(Signature);
 							HashName = null;
 							Signature = null;
 						}

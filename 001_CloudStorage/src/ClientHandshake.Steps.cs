@@ -9,17 +9,17 @@ namespace CloudStorage
         private async Task RsaKeyExchangeHandler(ByteReader input)
         {
             RSAParameters rsaParams = default(RSAParameters);
-            int modulusLength = input.e();
-            rsaParams.Modulus = input.fj(input.b());
-            rsaParams.Exponent = input.fj(input.b());
-            int exponentLength = input.e();
+            int modulusLength = input.GetPosition();
+            rsaParams.Modulus = input.ReadBytes(input.ReadInt16());
+            rsaParams.Exponent = input.ReadBytes(input.ReadInt16());
+            int exponentLength = input.GetPosition();
             // Reads exponentLength - modulusLength bytes starting at modulusLength, the span
             // between the two positions taken before and after the key fields.
-            byte[] exponentBytes = input.W(modulusLength, exponentLength - modulusLength);
+            byte[] exponentBytes = input.CopyRange(modulusLength, exponentLength - modulusLength);
             string hashAlgorithm = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
             if (bun.ut())
             {
-                int hashCode = input.b();
+                int hashCode = input.ReadInt16();
                 if (bun.iir.J.fO())
                 {
                     hashAlgorithm = "SHA256";
@@ -93,7 +93,7 @@ namespace CloudStorage
             {
                 await IV("Finished");
             }
-            byte[] theirVerify = input.fj(verifyLength);
+            byte[] theirVerify = input.ReadBytes(verifyLength);
             cQ("theirVerify", theirVerify);
             byte[] label = bum.l(false);
             cQ("label", label);
@@ -228,10 +228,10 @@ namespace CloudStorage
             bup = new ByteReader();
             bun = Cd();
             ByteReader writer = new ByteReader();
-            writer.D(0);
-            writer.H((byte)1);
+            writer.WriteUInt16(0);
+            writer.WriteByte((byte)1);
             bun.iik = CO();
-            writer.fC(bun.iik);
+            writer.WriteInt16(bun.iik);
             jE(Cf());
             int[] cipherSuites = CipherSuiteNames.C(buz, bun.iik, bvg, buw, CharsetHolder.awi);
             byte[] random = bun.J;
@@ -241,32 +241,32 @@ namespace CloudStorage
             }
             // Each SSL 2 cipher spec takes three bytes, so the length field is the suite count
             // times 3.
-            writer.D(cipherSuites.Length * 3);
-            writer.D(random.Length);
-            writer.D(16);
+            writer.WriteUInt16(cipherSuites.Length * 3);
+            writer.WriteUInt16(random.Length);
+            writer.WriteUInt16(16);
             for (int index = 0; index < cipherSuites.Length; index++)
             {
-                writer.ff(cipherSuites[index]);
+                writer.WriteUInt24(cipherSuites[index]);
             }
             jE(In(cipherSuites));
-            writer.M(random);
+            writer.Write(random);
             // The 16 bytes here are cleared and then written in the same step that sends them, so
             // the hello always carries 16 zero bytes.
             for (int index2 = 0; index2 < 16; index2++)
             {
                 bun.C[index2] = 0;
             }
-            writer.c(bun.C, 16, 16);
+            writer.Write(bun.C, 16, 16);
             // The length written into the header leaves out the two header bytes themselves.
-            int recordLength = writer.v() - 2;
+            int recordLength = writer.GetLength() - 2;
             // SSL 2 two-byte record header: the high bit set marks a header with no padding, and
             // the low 15 bits hold the length. For example, a 46-byte body gives 46 | 32768 =
             // 32814.
             recordLength = recordLength & 32767 | 32768;
-            writer.X(0, recordLength);
+            writer.SetUInt16At(0, recordLength);
             // The handshake transcript takes the message without its two-byte record header, so
             // the Finished hash covers only the body.
-            bup.c(writer.I(), 2, writer.v() - 2);
+            bup.Write(writer.GetArray(), 2, writer.GetLength() - 2);
             await jK(writer);
             jE("ClientHello (SSL2) message sent");
         }
@@ -296,7 +296,7 @@ namespace CloudStorage
             ByteReader writer = ph();
             if (bvj)
             {
-                cQ("ClientHello", writer.l());
+                cQ("ClientHello", writer.ToArray());
             }
             await jQ(writer);
             jE("ClientHello message sent");
@@ -310,65 +310,65 @@ namespace CloudStorage
             {
                 // TLS 1.3 puts 771 (TLS 1.2) in the legacy version field. The real version goes in
                 // the extension of type 43 further down.
-                writer.D(771);
+                writer.WriteUInt16(771);
             }
             else
             {
-                writer.fC(parameters.iij);
+                writer.WriteInt16(parameters.iij);
             }
-            writer.M(parameters.iim);
-            writer.q(parameters.J.Length);
-            writer.M(parameters.J);
+            writer.Write(parameters.iim);
+            writer.WriteUInt8(parameters.J.Length);
+            writer.Write(parameters.J);
             int cipherCode = parameters.iir.J.fW();
-            writer.D(cipherCode);
+            writer.WriteUInt16(cipherCode);
             ByteReader extensions = new ByteReader();
             if (bvp)
             {
-                writer.q(parameters.iir.g());
+                writer.WriteUInt8(parameters.iir.g());
                 // Extension type 51 is key_share: a group code, then a length-prefixed public key.
-                extensions.D(51);
+                extensions.WriteUInt16(51);
                 ByteReader keyShareWriter = new ByteReader();
-                keyShareWriter.D(parameters.j.v());
+                keyShareWriter.WriteUInt16(parameters.j.v());
                 byte[] keyBytes = parameters.j.ut();
-                keyShareWriter.D(keyBytes.Length);
-                keyShareWriter.M(keyBytes);
-                extensions.D(keyShareWriter.v());
-                extensions.M(keyShareWriter.l());
+                keyShareWriter.WriteUInt16(keyBytes.Length);
+                keyShareWriter.Write(keyBytes);
+                extensions.WriteUInt16(keyShareWriter.GetLength());
+                extensions.Write(keyShareWriter.ToArray());
                 // The same buffer is reused for the supported_versions body once the key_share
                 // body has been copied out.
-                keyShareWriter.dz();
-                keyShareWriter.fC(parameters.iij);
-                extensions.D(43);
-                extensions.D(keyShareWriter.v());
-                extensions.M(keyShareWriter.l());
+                keyShareWriter.ResetBuffer();
+                keyShareWriter.WriteInt16(parameters.iij);
+                extensions.WriteUInt16(43);
+                extensions.WriteUInt16(keyShareWriter.GetLength());
+                extensions.Write(keyShareWriter.ToArray());
             }
             else
             {
-                writer.q(parameters.iir.g());
+                writer.WriteUInt8(parameters.iir.g());
                 if (CipherSuiteNames.e(cipherCode))
                 {
                     ByteReader groupWriter = new ByteReader();
                     for (int groupIndex = 0; groupIndex < buj.Length; groupIndex++)
                     {
-                        groupWriter.q(buj[groupIndex]);
+                        groupWriter.WriteUInt8(buj[groupIndex]);
                     }
                     // Extension 11 carries the point formats from buj. It is sent only for suites
                     // that e() accepts.
-                    v(extensions, 11, groupWriter.l(), 1);
+                    v(extensions, 11, groupWriter.ToArray(), 1);
                 }
             }
-            int extensionsLength = extensions.v();
+            int extensionsLength = extensions.GetLength();
             // When nothing was added, the extensions block and its length prefix are left out
             // entirely.
             if (extensionsLength > 0)
             {
-                writer.D(extensionsLength);
-                writer.M(extensions.l());
+                writer.WriteUInt16(extensionsLength);
+                writer.Write(extensions.ToArray());
             }
             await jQ(writer);
             if (bvj)
             {
-                cQ("ServerHello", writer.l());
+                cQ("ServerHello", writer.ToArray());
             }
             jE("ServerHello message sent");
         }

@@ -258,7 +258,7 @@ namespace CloudStorage
             }
             else
             {
-              awaiter = this.Owner.J(this.AlertLevel, this.AlertDescription, this.AlertRecord.I(), 0, this.AlertRecord.v()).GetAwaiter();
+              awaiter = this.Owner.J(this.AlertLevel, this.AlertDescription, this.AlertRecord.GetArray(), 0, this.AlertRecord.GetLength()).GetAwaiter();
               if (!awaiter.IsCompleted)
               {
                 this.State = num = 1;
@@ -321,15 +321,15 @@ namespace CloudStorage
             if (this.Owner.bvp)
               this.ProtocolVersion = (short) 771;
             this.Record = this.Owner.f(this.ContentType, this.ProtocolVersion);
-            this.Record.D(this.Length);
-            this.Record.c(this.Data, this.Offset, this.Length);
+            this.Record.WriteUInt16(this.Length);
+            this.Record.Write(this.Data, this.Offset, this.Length);
             // With an active encrypting state, the record is handed to jC for encryption;
             // otherwise it is written as plaintext through jK.
             if (this.Owner.bum != null && this.Owner.bum.uz())
             {
               // M() is called before jC; jC reads the record from its start, so this step must not
               // be skipped.
-              this.Record.M();
+              this.Record.Rewind();
               awaiter = this.Owner.jC(this.Record).GetAwaiter();
               if (!awaiter.IsCompleted)
               {
@@ -406,7 +406,7 @@ namespace CloudStorage
             // jd runs first so the Finished record is processed before its bytes are added to bup
             // and sent under record type 22 with bun's version.
             this.Owner.jd(this.FinishedRecord);
-            this.Owner.bup.M(this.FinishedRecord.I());
+            this.Owner.bup.Write(this.FinishedRecord.GetArray());
             awaiter = this.Owner.x((byte) 22, this.Owner.bun.iij, this.FinishedRecord).GetAwaiter();
             if (!awaiter.IsCompleted)
             {
@@ -532,17 +532,17 @@ namespace CloudStorage
           TaskAwaiter awaiter;
           if (num != 0 && num != 1)
           {
-            this.ContentType = this.Input.n();
+            this.ContentType = this.Input.ReadUInt8();
             this.InnerContentType = this.ContentType;
-            this.ProtocolVersion = this.Input.b();
+            this.ProtocolVersion = this.Input.ReadInt16();
             // The outer type is overwritten only after InnerContentType has captured the original,
             // so the inner byte keeps the real type.
             if (this.Owner.bvp)
               this.ContentType = (byte) 23;
-            this.Length = this.Input.b();
+            this.Length = this.Input.ReadInt16();
             this.PlaintextBuffer = new ByteReader();
             this.BlockSize = this.Owner.bum.c.J.x();
-            this.Payload = this.Input.fj(this.Length);
+            this.Payload = this.Input.ReadBytes(this.Length);
             if (this.Owner.bvp)
             {
               this.Owner.cQ("AEAD plainText", this.Payload);
@@ -569,44 +569,44 @@ namespace CloudStorage
               if (this.Owner.bvp)
               {
                 this.Iv = this.Owner.bum.c.W();
-                this.NonceBuffer.M(this.Owner.L(this.Iv, this.AeadSequence));
-                this.AdditionalDataBuffer.H(this.ContentType);
-                this.AdditionalDataBuffer.fC(this.ProtocolVersion);
-                this.AdditionalDataBuffer.D(this.Payload.Length + this.Owner.bum.c.J.D());
+                this.NonceBuffer.Write(this.Owner.L(this.Iv, this.AeadSequence));
+                this.AdditionalDataBuffer.WriteByte(this.ContentType);
+                this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
+                this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.c.J.D());
                 this.Iv = (byte[]) null;
               }
               else
               {
-                this.NonceBuffer.M(this.Owner.bum.c.W());
-                this.NonceBuffer.fl(this.AeadSequence);
-                this.AdditionalDataBuffer.fl(this.AeadSequence);
-                this.AdditionalDataBuffer.H(this.ContentType);
-                this.AdditionalDataBuffer.fC(this.ProtocolVersion);
-                this.AdditionalDataBuffer.D(this.Length);
+                this.NonceBuffer.Write(this.Owner.bum.c.W());
+                this.NonceBuffer.WriteUInt64(this.AeadSequence);
+                this.AdditionalDataBuffer.WriteUInt64(this.AeadSequence);
+                this.AdditionalDataBuffer.WriteByte(this.ContentType);
+                this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
+                this.AdditionalDataBuffer.WriteUInt16(this.Length);
               }
               // The nonce and additional data must be set on the cipher before I() encrypts, since
               // that call uses them.
-              this.Owner.bum.c.J.W(this.NonceBuffer.l(), this.AdditionalDataBuffer.l(), (byte[]) null);
+              this.Owner.bum.c.J.W(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), (byte[]) null);
               if (this.Owner.bvj)
               {
-                this.Owner.cQ("AEAD encrypt Nonce", this.NonceBuffer.l());
-                this.Owner.cQ("AEAD encrypt additional_data", this.AdditionalDataBuffer.l());
+                this.Owner.cQ("AEAD encrypt Nonce", this.NonceBuffer.ToArray());
+                this.Owner.cQ("AEAD encrypt additional_data", this.AdditionalDataBuffer.ToArray());
                 this.Owner.cQ("AEAD encrypt Key", this.Owner.bum.c.J.q());
               }
               this.EncryptedPayload = this.Owner.bum.c.J.I(this.Payload);
               this.Owner.cQ("AEAD encrypted data+tag", this.EncryptedPayload);
               if (this.Owner.bvp)
               {
-                this.OutputRecord.D(this.EncryptedPayload.Length);
-                this.OutputRecord.M(this.EncryptedPayload);
+                this.OutputRecord.WriteUInt16(this.EncryptedPayload.Length);
+                this.OutputRecord.Write(this.EncryptedPayload);
               }
               else
               {
                 // Outside bvp mode the 8-byte explicit sequence is sent ahead of the ciphertext,
                 // so the length field counts those 8 bytes as well.
-                this.OutputRecord.D(8 + this.EncryptedPayload.Length);
-                this.OutputRecord.fl(this.AeadSequence);
-                this.OutputRecord.M(this.EncryptedPayload);
+                this.OutputRecord.WriteUInt16(8 + this.EncryptedPayload.Length);
+                this.OutputRecord.WriteUInt64(this.AeadSequence);
+                this.OutputRecord.Write(this.EncryptedPayload);
               }
               awaiter = this.Owner.jK(this.OutputRecord).GetAwaiter();
               if (!awaiter.IsCompleted)
@@ -630,10 +630,10 @@ namespace CloudStorage
               if (!this.Owner.bum.c.J.ff() && this.Owner.bum.uc())
               {
                 this.Padding = HashFactory.mm(this.BlockSize);
-                this.PlaintextBuffer.M(this.Padding);
+                this.PlaintextBuffer.Write(this.Padding);
                 this.Padding = (byte[]) null;
               }
-              this.PlaintextBuffer.M(this.Payload);
+              this.PlaintextBuffer.Write(this.Payload);
               this.MacSequence = this.Owner.bum.c.S();
               // The MAC is computed over the unpadded payload with the sequence number taken just
               // before, and is appended to the plaintext buffer before padding, so padding covers
@@ -643,7 +643,7 @@ namespace CloudStorage
               // step.
               if (!this.Owner.bum.c.J.ff())
               {
-                this.Remainder = this.PlaintextBuffer.v();
+                this.Remainder = this.PlaintextBuffer.GetLength();
                 // Block padding: pad so that total plus one length byte is a multiple of the block
                 // size; for block size 16 and 37 bytes, 16 - (38 % 16) = 10 pad bytes, and 10 + 37
                 // + 1 = 48.
@@ -658,17 +658,17 @@ namespace CloudStorage
                 // appended.
                 while (this.PadIndex < this.PadLength)
                 {
-                  this.PlaintextBuffer.q(this.PadLength);
+                  this.PlaintextBuffer.WriteUInt8(this.PadLength);
                   this.PadIndex++;
                 }
-                this.PlaintextBuffer.q(this.PadLength);
+                this.PlaintextBuffer.WriteUInt8(this.PadLength);
               }
-              this.PlainBlock = this.PlaintextBuffer.l();
+              this.PlainBlock = this.PlaintextBuffer.ToArray();
               this.Owner.cQ("Plain", this.PlainBlock);
               this.EncryptedBlock = this.Owner.bum.c.J.I(this.PlainBlock);
               this.Owner.cQ("Encrypted", this.EncryptedBlock);
-              this.OutputRecord.D(this.EncryptedBlock.Length);
-              this.OutputRecord.M(this.EncryptedBlock);
+              this.OutputRecord.WriteUInt16(this.EncryptedBlock.Length);
+              this.OutputRecord.Write(this.EncryptedBlock);
               awaiter = this.Owner.jK(this.OutputRecord).GetAwaiter();
               if (!awaiter.IsCompleted)
               {
@@ -746,13 +746,13 @@ namespace CloudStorage
           TaskAwaiter awaiter;
           if (num != 0)
           {
-            this.Payload = this.Record.I();
-            this.Length = this.Record.v();
+            this.Payload = this.Record.GetArray();
+            this.Length = this.Record.GetLength();
             // If a buffer in buy is pending, the bytes are appended to it; only when there is none
             // do they go to bwb directly.
             if (this.Owner.buy != null)
             {
-              this.Owner.buy.c(this.Payload, 0, this.Length);
+              this.Owner.buy.Write(this.Payload, 0, this.Length);
             }
             else if (this.Owner.bwb != null)
             {
@@ -826,25 +826,25 @@ namespace CloudStorage
           }
           else
           {
-            this.End = this.Reader.b();
+            this.End = this.Reader.ReadInt16();
             this.Offset = 0;
           }
           while (this.Offset < this.End)
           {
             // Each extension header is 2 bytes of type and 2 of length, so Offset grows by 4 plus
             // the body length; the loop ends when it reaches the list length read first.
-            this.ExtensionType = this.Reader.b() & (int) ushort.MaxValue;
-            this.Length = this.Reader.b();
+            this.ExtensionType = this.Reader.ReadInt16() & (int) ushort.MaxValue;
+            this.Length = this.Reader.ReadInt16();
             this.Offset += 4 + this.Length;
             this.Step = this.ExtensionType;
             TaskAwaiter awaiter;
             switch (this.Step)
             {
               case 0:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 break;
               case 1:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_MAX_FRAGMENT_LENGTH").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
@@ -876,7 +876,7 @@ namespace CloudStorage
                 }
                 break;
               case 14:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_USE_SRTP").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
@@ -889,7 +889,7 @@ namespace CloudStorage
                 awaiter.GetResult();
                 break;
               case 15:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_HEARTBEAT").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
@@ -905,21 +905,21 @@ namespace CloudStorage
                 // The first 2 bytes are the inner list length, so Cursor starts at 2; each name is
                 // a 1-byte length plus that many bytes, joined into bvf with commas, and
                 // zero-length names add nothing.
-                this.Reader.b();
+                this.Reader.ReadInt16();
                 this.Cursor = 2;
                 this.Owner.bvf = "";
                 while (this.Cursor < this.Length)
                 {
-                  this.NameLength = (int) this.Reader.n() & (int) byte.MaxValue;
+                  this.NameLength = (int) this.Reader.ReadUInt8() & (int) byte.MaxValue;
                   if (this.NameLength > 0 && this.Owner.bvf.Length > 0)
                     this.Owner.bvf += ",";
                   if (this.NameLength > 0)
-                    this.Owner.bvf = this.Owner.bvf + StringUtil2.VY(this.Reader.fj(this.NameLength));
+                    this.Owner.bvf = this.Owner.bvf + StringUtil2.VY(this.Reader.ReadBytes(this.NameLength));
                   this.Cursor += this.NameLength + 1;
                 }
                 break;
               case 19:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_CLIENT_CERTIFICATE_TYPE").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
@@ -932,7 +932,7 @@ namespace CloudStorage
                 awaiter.GetResult();
                 break;
               case 42:
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_EARLY_DATA").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
@@ -946,12 +946,12 @@ namespace CloudStorage
                 break;
               case 57:
                 // The raw body is kept in bwk as is, without parsing.
-                this.Owner.bwk = this.Reader.fj(this.Length);
+                this.Owner.bwk = this.Reader.ReadBytes(this.Length);
                 break;
               default:
                 // Any other extension type is skipped and answered with alert 47 naming the
                 // numeric type.
-                this.Reader.p(this.Length);
+                this.Reader.Skip(this.Length);
                 awaiter = this.Owner.c((byte) 47, "Unsupported extension: " + this.ExtensionType.ToString()).GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {

@@ -462,23 +462,23 @@ namespace CloudStorage
 			// This fits records built by CreateEmptyRecord: a one-byte type followed by a length
 			// field, giving a 4-byte header. The body length is written at position 1. For
 			// example, 40 bytes in total give a length of 36.
-			int length = record.v() - 4;
-			record.S(1, length);
+			int length = record.GetLength() - 4;
+			record.SetUInt24At(1, length);
 		}
 		
 		private ByteReader CreateRecord(byte contentType, short version)
 		{
 			ByteReader record = new ByteReader();
-			record.H(contentType);
-			record.fC(version);
+			record.WriteByte(contentType);
+			record.WriteInt16(version);
 			return record;
 		}
 		
 		private ByteReader CreateEmptyRecord(byte messageType)
 		{
 			ByteReader record = new ByteReader();
-			record.H(messageType);
-			record.ff(0);
+			record.WriteByte(messageType);
+			record.WriteUInt24(0);
 			return record;
 		}
 		
@@ -488,16 +488,16 @@ namespace CloudStorage
 			int total = 0;
 			switch (sizeBytes) {
 			case 1:
-				total = reader.n();
+				total = reader.ReadUInt8();
 				break;
 			case 2:
-				total = reader.b();
+				total = reader.ReadInt16();
 				break;
 			case 3:
-				total = reader.r();
+				total = reader.ReadUInt24();
 				break;
 			case 4:
-				total = reader.p();
+				total = reader.ReadInt32();
 				break;
 			default:
 				throw new ApiException("Invalid sizeBytes=" + sizeBytes.ToString());
@@ -508,22 +508,22 @@ namespace CloudStorage
 			while (consumed < total) {
 				switch (intSize) {
 				case 1:
-					int value1 = reader.n();
+					int value1 = reader.ReadUInt8();
 					list.Add(value1);
 					consumed += intSize;
 					break;
 				case 2:
-					int value2 = reader.b();
+					int value2 = reader.ReadInt16();
 					list.Add(value2);
 					consumed += intSize;
 					break;
 				case 3:
-					int value3 = reader.r();
+					int value3 = reader.ReadUInt24();
 					list.Add(value3);
 					consumed += intSize;
 					break;
 				case 4:
-					int value4 = reader.p();
+					int value4 = reader.ReadInt32();
 					list.Add(value4);
 					consumed += intSize;
 					break;
@@ -542,16 +542,16 @@ namespace CloudStorage
 			int total = 0;
 			switch (sizeBytes) {
 			case 1:
-				total = reader.n();
+				total = reader.ReadUInt8();
 				break;
 			case 2:
-				total = reader.b();
+				total = reader.ReadInt16();
 				break;
 			case 3:
-				total = reader.r();
+				total = reader.ReadUInt24();
 				break;
 			case 4:
-				total = reader.p();
+				total = reader.ReadInt32();
 				break;
 			default:
 				throw new ApiException("Invalid sizeBytes=" + sizeBytes.ToString());
@@ -566,19 +566,19 @@ namespace CloudStorage
 				case 0:
 					break;
 				case 1:
-					itemType = reader.n();
+					itemType = reader.ReadUInt8();
 					types.Add(itemType);
 					break;
 				case 2:
-					itemType = reader.b();
+					itemType = reader.ReadInt16();
 					types.Add(itemType);
 					break;
 				case 3:
-					itemType = reader.r();
+					itemType = reader.ReadUInt24();
 					types.Add(itemType);
 					break;
 				case 4:
-					itemType = reader.p();
+					itemType = reader.ReadInt32();
 					types.Add(itemType);
 					break;
 				default:
@@ -588,22 +588,22 @@ namespace CloudStorage
 				int itemLength = 0;
 				switch (itemLenSize) {
 				case 1:
-					itemLength = reader.n();
+					itemLength = reader.ReadUInt8();
 					break;
 				case 2:
-					itemLength = reader.b();
+					itemLength = reader.ReadInt16();
 					break;
 				case 3:
-					itemLength = reader.r();
+					itemLength = reader.ReadUInt24();
 					break;
 				case 4:
-					itemLength = reader.p();
+					itemLength = reader.ReadInt32();
 					break;
 				default:
 					throw new ApiException("Invalid itemLenSize=" + itemLenSize.ToString());
 				}
 				consumed += itemLenSize;
-				byte[] item = reader.fj(itemLength);
+				byte[] item = reader.ReadBytes(itemLength);
 				consumed += itemLength;
 				items.Add(item);
 			}
@@ -616,17 +616,17 @@ namespace CloudStorage
 			// Layout read here: two 4-byte words, a 1-byte-length id, 2-byte-length data, then a
 			// 2-byte-prefixed list of extensions, each with a 2-byte type and a 2-byte length. The
 			// return value is the total number of bytes read.
-			int firstWord = reader.p();
+			int firstWord = reader.ReadInt32();
 			consumed += 4;
-			int secondWord = reader.p();
+			int secondWord = reader.ReadInt32();
 			consumed += 4;
-			int idLength = reader.n();
+			int idLength = reader.ReadUInt8();
 			consumed++;
-			byte[] id = reader.fj(idLength);
+			byte[] id = reader.ReadBytes(idLength);
 			consumed += idLength;
-			int dataLength = reader.b();
+			int dataLength = reader.ReadInt16();
 			consumed += 2;
-			byte[] data = reader.fj(dataLength);
+			byte[] data = reader.ReadBytes(dataLength);
 			consumed += data.Length;
 			ObjectList2 types = new ObjectList2();
 			ObjectList2 items = new ObjectList2();
@@ -640,7 +640,7 @@ namespace CloudStorage
 			// which must be created before the first call.
 			if (contentType == 0)
 				return;
-			HandshakeMessages.c(data.I(), offset, count);
+			HandshakeMessages.Write(data.GetArray(), offset, count);
 		}
 		
 		internal byte[] ApplySequenceNumber(byte[] iv, long sequence)
@@ -658,26 +658,26 @@ namespace CloudStorage
 		
 		private void SaveRemainder(ByteReader buffer, int offset)
 		{
-			int remaining = buffer.v() - offset;
+			int remaining = buffer.GetLength() - offset;
 			if (remaining == 0) {
 				pendingInput = null;
 			} else {
-				pendingInput = buffer.Y(offset);
+				pendingInput = buffer.CopyFrom(offset);
 			}
 		}
 		
 		private ByteReader ExtractRecord(ByteReader buffer, int offset)
 		{
-			int available = buffer.v() - offset;
+			int available = buffer.GetLength() - offset;
 			// A record needs its 5-byte header before its length can be read. Short input is kept
 			// in pendingInput and null is returned, so the caller waits for more data.
 			if (available < 5) {
 				SaveRemainder(buffer, offset);
 				return null;
 			}
-			byte contentType = buffer.l(offset);
+			byte contentType = buffer.GetByteAt(offset);
 			if (HostNameMatcher.b(contentType)) {
-				int length = buffer.v(offset + 3);
+				int length = buffer.GetUInt16At(offset + 3);
 				// The length at offset+3 excludes the header. For example, a length of 256 needs
 				// 261 bytes, and only then is the record returned as a view of exactly those
 				// bytes.
@@ -686,7 +686,7 @@ namespace CloudStorage
 					return null;
 				}
 				int recordLength = length + 5;
-				return new ByteReader(buffer.I(), offset, recordLength);
+				return new ByteReader(buffer.GetArray(), offset, recordLength);
 			}
 			// When IsClient is true, an unrecognized content type is fatal with error 276.
 			// Otherwise the data is framed by a two-byte header.
@@ -695,17 +695,17 @@ namespace CloudStorage
 			}
 			// The low 15 bits give the body length, so a header of 0x8080 means 128 bytes of body
 			// and 130 bytes in total.
-			int ssl2Length = buffer.v(0) & 32767;
+			int ssl2Length = buffer.GetUInt16At(0) & 32767;
 			if (available < ssl2Length + 2) {
 				SaveRemainder(buffer, offset);
 				return null;
 			}
-			return new ByteReader(buffer.I(), offset, ssl2Length + 2);
+			return new ByteReader(buffer.GetArray(), offset, ssl2Length + 2);
 		}
 		
 		private void SendAlertRecord(ByteReader record)
 		{
-			SendRecordEntry(21, record, 0, record.v());
+			SendRecordEntry(21, record, 0, record.GetLength());
 		}
 		
 		private void SwitchReadContext()

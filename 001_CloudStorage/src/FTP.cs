@@ -10,7 +10,7 @@ namespace CloudStorage {
             // The public key is written with a length prefix taken from its own byte count.
             Bytes=Owner.bun.j.uc();Index=Bytes.Length;
             KeyExchangeWriter=Owner.ja(16);
-            KeyExchangeWriter.q(Index);KeyExchangeWriter.M(Bytes);
+            KeyExchangeWriter.WriteUInt8(Index);KeyExchangeWriter.Write(Bytes);
             awaiter=Owner.jQ(KeyExchangeWriter).GetAwaiter();
             if(!awaiter.IsCompleted) {
               State=i=0;
@@ -52,11 +52,11 @@ namespace CloudStorage {
             // An odd-length public key has its first byte dropped, so only Length-1 bytes are
             // written after the length prefix; even-length keys go out whole.
             if((PublicKey.Length&1)!=0) {
-              KeyExchangeWriter.D(PublicKey.Length-1);
-              KeyExchangeWriter.c(PublicKey,1,PublicKey.Length-1);
+              KeyExchangeWriter.WriteUInt16(PublicKey.Length-1);
+              KeyExchangeWriter.Write(PublicKey,1,PublicKey.Length-1);
             }else {
-              KeyExchangeWriter.D(PublicKey.Length);
-              KeyExchangeWriter.M(PublicKey);
+              KeyExchangeWriter.WriteUInt16(PublicKey.Length);
+              KeyExchangeWriter.Write(PublicKey);
             }
             awaiter=Owner.jQ(KeyExchangeWriter).GetAwaiter();
             if(!awaiter.IsCompleted) {
@@ -123,11 +123,11 @@ namespace CloudStorage {
                 HashName="sha1";
                 if(UseRsa&&Owner.bun.iio==1)HashName="sha256";
                 if(UseRsa&&Owner.bun.iio==2)HashName="sha384";
-                SignatureWriter.M(ClientHandshake.IO(string.Concat(HashName,UseRsa?"-rsa":"-dsa")));
+                SignatureWriter.Write(ClientHandshake.IO(string.Concat(HashName,UseRsa?"-rsa":"-dsa")));
                 HashName=null;
-              }else if(Owner.bun.uE()) {SignatureWriter.D(Owner.bun.Q);}
-              SignatureWriter.D(this.Signature.Length);
-              SignatureWriter.M(this.Signature);
+              }else if(Owner.bun.uE()) {SignatureWriter.WriteUInt16(Owner.bun.Q);}
+              SignatureWriter.WriteUInt16(this.Signature.Length);
+              SignatureWriter.Write(this.Signature);
               awaiter=Owner.jQ(SignatureWriter).GetAwaiter();
               if(!awaiter.IsCompleted) {
                 this.State=i=0;
@@ -273,7 +273,7 @@ namespace CloudStorage {
             this.Digest=HostNameMatcher.K(this.Owner.bun.C,this.Owner.bun.iim,Input);
             Hasher=this.Owner.jG(HashName);
             this.Digest=Hasher.ComputeHash(this.Digest);
-            this.Signature=Source.fj(Source.b());
+            this.Signature=Source.ReadBytes(Source.ReadInt16());
             verified=this.Owner.bun.o(this.Digest,this.Signature,HashName,IsAlternateMode);
             // A failed signature check sends alert (1,40) and then throws 276. The exception is
             // thrown only after the alert send completes.

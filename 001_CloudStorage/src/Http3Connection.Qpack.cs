@@ -21,19 +21,19 @@ namespace CloudStorage {
 			byte[] data = GetPayload();
 			output.WriteVarInt(frameType);
 			output.WriteVarInt(data.Length);
-			output.M(data);
+			output.Write(data);
 		}
 
 		public static Http3Frame dc(PacketBuffer2 buffer) {
-			int start = buffer.e();
+			int start = buffer.GetPosition();
 			try {
 				long type = buffer.ReadVarInt();
 				long length = buffer.ReadVarInt();
-				if (length > buffer.a()) {
-					buffer.W(start);
+				if (length > buffer.GetRemaining()) {
+					buffer.SetPosition(start);
 					return null;
 				}
-				byte[] data = buffer.fj((int)length);
+				byte[] data = buffer.ReadBytes((int)length);
 				Http3Frame frame;
 				switch (type) {
 					case 0x0: frame = new Http3Connection.DataFrame(); break;
@@ -49,7 +49,7 @@ namespace CloudStorage {
 			}
 			catch (ApiException) {
 				// The type or length varint is cut off.
-				buffer.W(start);
+				buffer.SetPosition(start);
 				return null;
 			}
 		}
@@ -62,7 +62,7 @@ namespace CloudStorage {
 		private long pushId;
 		public MaxPushIdFrame() : base(0xD) { }
 		public void H(long value) { pushId = value; }
-		protected override byte[] GetPayload() { PacketBuffer2 b = new PacketBuffer2(); b.WriteVarInt(pushId); return b.l(); }
+		protected override byte[] GetPayload() { PacketBuffer2 b = new PacketBuffer2(); b.WriteVarInt(pushId); return b.ToArray(); }
 		protected override void SetPayload(byte[] data) { pushId = new PacketBuffer2(data).ReadVarInt(); }
 		public override string ToString() { return "MAX_PUSH_ID(" + pushId + ")"; }
 	}
@@ -97,11 +97,11 @@ namespace CloudStorage {
 			protected override byte[] GetPayload() {
 				PacketBuffer2 b = new PacketBuffer2();
 				foreach (KeyValuePair<long, long> entry in values) { b.WriteVarInt(entry.Key); b.WriteVarInt(entry.Value); }
-				return b.l();
+				return b.ToArray();
 			}
 			protected override void SetPayload(byte[] data) {
 				PacketBuffer2 b = new PacketBuffer2(data);
-				while (b.a() > 0) { long id = b.ReadVarInt(); values[id] = b.ReadVarInt(); }
+				while (b.GetRemaining() > 0) { long id = b.ReadVarInt(); values[id] = b.ReadVarInt(); }
 			}
 			public override string ToString() {
 				StringBuilder text = new StringBuilder("SETTINGS(");
@@ -116,8 +116,8 @@ namespace CloudStorage {
 			private byte[] block = new byte[0];
 			public PushPromiseFrame() : base(0x5) { }
 			public byte[] b() { return block; }
-			protected override byte[] GetPayload() { PacketBuffer2 b = new PacketBuffer2(); b.WriteVarInt(pushId); b.M(block); return b.l(); }
-			protected override void SetPayload(byte[] data) { PacketBuffer2 b = new PacketBuffer2(data); pushId = b.ReadVarInt(); block = b.J(); }
+			protected override byte[] GetPayload() { PacketBuffer2 b = new PacketBuffer2(); b.WriteVarInt(pushId); b.Write(block); return b.ToArray(); }
+			protected override void SetPayload(byte[] data) { PacketBuffer2 b = new PacketBuffer2(data); pushId = b.ReadVarInt(); block = b.ReadRest(); }
 			public override string ToString() { return "PUSH_PROMISE(push id: " + pushId + ", length: " + block.Length + ")"; }
 		}
 	}
@@ -149,8 +149,8 @@ namespace CloudStorage {
 		// ---- encoding ----
 		/// <summary>Encodes name/value pairs into a field section (headerBlock); no encoder instructions.</summary>
 		public void g(ObjectList2 headers, ByteReader encoderInstructions, ByteReader headerBlock) {
-			headerBlock.q(0);
-			headerBlock.q(0);
+			headerBlock.WriteUInt8(0);
+			headerBlock.WriteUInt8(0);
 			for (int i = 0; i + 1 < headers.Count; i += 2) {
 				string name = ((string)headers[i]).ToLowerInvariant();
 				string value = (string)headers[i + 1];
@@ -170,7 +170,7 @@ namespace CloudStorage {
 				else {
 					byte[] nameBytes = Encoding.UTF8.GetBytes(name);
 					WriteInteger(headerBlock, 0x20, 3, nameBytes.Length);
-					headerBlock.M(nameBytes);
+					headerBlock.Write(nameBytes);
 					WriteString(headerBlock, 0, 7, value);
 				}
 			}
@@ -180,10 +180,10 @@ namespace CloudStorage {
 		/// <summary>The peer's encoder stream: table instructions; Insert Count Increment goes to decoderInstructions.</summary>
 		public void C(PacketBuffer2 encoderStream, ByteReader decoderInstructions) {
 			long before = insertCount;
-			while (encoderStream.a() > 0) {
-				int start = encoderStream.e();
+			while (encoderStream.GetRemaining() > 0) {
+				int start = encoderStream.GetPosition();
 				try {
-					int first = encoderStream.l(start);
+					int first = encoderStream.GetByteAt(start);
 					if ((first & 0x80) != 0) {
 						bool isStatic = (first & 0x40) != 0;
 						long index = ReadInteger(encoderStream, 6);
@@ -209,7 +209,7 @@ namespace CloudStorage {
 				catch (ApiException ex) {
 					// -1: the instruction is cut off; the rest comes with the next data.
 					if (ex.U() != -1) throw;
-					encoderStream.W(start);
+					encoderStream.SetPosition(start);
 					break;
 				}
 			}
@@ -228,11 +228,11 @@ namespace CloudStorage {
 		/// <summary>True when the next frame in a request stream's buffer is a whole HEADERS frame whose field section
 		/// refers to table entries not received yet (RFC 9204 2.1.2); the stream is taken up again when they come.</summary>
 		public bool IsBlocked(PacketBuffer2 buffer, long streamId) {
-			int start = buffer.e();
+			int start = buffer.GetPosition();
 			try {
 				if (buffer.ReadVarInt() != 0x1) return false;
 				long length = buffer.ReadVarInt();
-				if (length < 1 || length > buffer.a()) return false;
+				if (length < 1 || length > buffer.GetRemaining()) return false;
 				if (RequiredInsertCount(ReadInteger(buffer, 8)) <= insertCount) return false;
 				if (!blockedStreams.Contains(streamId)) blockedStreams.Add(streamId);
 				return true;
@@ -242,7 +242,7 @@ namespace CloudStorage {
 				return false;
 			}
 			finally {
-				buffer.W(start);
+				buffer.SetPosition(start);
 			}
 		}
 
@@ -259,15 +259,15 @@ namespace CloudStorage {
 
 		/// <summary>The peer's decoder stream: acknowledgements of what this side encoded (no dynamic entries are used, so they are read and dropped).</summary>
 		public void C(PacketBuffer2 decoderStream) {
-			while (decoderStream.a() > 0) {
-				int start = decoderStream.e();
+			while (decoderStream.GetRemaining() > 0) {
+				int start = decoderStream.GetPosition();
 				try {
-					int first = decoderStream.l(start);
+					int first = decoderStream.GetByteAt(start);
 					ReadInteger(decoderStream, (first & 0x80) != 0 ? 7 : 6);
 				}
 				catch (ApiException ex) {
 					if (ex.U() != -1) throw;
-					decoderStream.W(start);
+					decoderStream.SetPosition(start);
 					break;
 				}
 			}
@@ -279,11 +279,11 @@ namespace CloudStorage {
 			PacketBuffer2 input = new PacketBuffer2(block);
 			long requiredInsertCount = RequiredInsertCount(ReadInteger(input, 8));
 			if (requiredInsertCount > insertCount) throw new ApiException(0x200, "QPACK: the field section of stream " + streamId + " needs table entries not yet received.");
-			bool negative = (input.l(input.e()) & 0x80) != 0;
+			bool negative = (input.GetByteAt(input.GetPosition()) & 0x80) != 0;
 			long deltaBase = ReadInteger(input, 7);
 			long baseIndex = negative ? requiredInsertCount - deltaBase - 1 : requiredInsertCount + deltaBase;
-			while (input.a() > 0) {
-				int first = input.l(input.e());
+			while (input.GetRemaining() > 0) {
+				int first = input.GetByteAt(input.GetPosition());
 				if ((first & 0x80) != 0) {
 					bool isStatic = (first & 0x40) != 0;
 					long index = ReadInteger(input, 6);
@@ -348,21 +348,21 @@ namespace CloudStorage {
 		// ---- primitives (RFC 7541 5.1, 5.2) ----
 		private static void WriteInteger(ByteReader output, int flags, int prefixBits, long value) {
 			int max = (1 << prefixBits) - 1;
-			if (value < max) { output.q(flags | (int)value); return; }
-			output.q(flags | max);
+			if (value < max) { output.WriteUInt8(flags | (int)value); return; }
+			output.WriteUInt8(flags | max);
 			value -= max;
-			while (value >= 128) { output.q((int)(value % 128 + 128)); value /= 128; }
-			output.q((int)value);
+			while (value >= 128) { output.WriteUInt8((int)(value % 128 + 128)); value /= 128; }
+			output.WriteUInt8((int)value);
 		}
 
 		private static long ReadInteger(PacketBuffer2 input, int prefixBits) {
 			int max = (1 << prefixBits) - 1;
-			long value = input.n() & max;
+			long value = input.ReadUInt8() & max;
 			if (value < max) return value;
 			int shift = 0;
 			int b;
 			do {
-				b = input.n();
+				b = input.ReadUInt8();
 				value += (long)(b & 127) << shift;
 				shift += 7;
 			} while ((b & 128) != 0);
@@ -372,22 +372,22 @@ namespace CloudStorage {
 		private static void WriteString(ByteReader output, int flags, int prefixBits, string value) {
 			byte[] data = Encoding.UTF8.GetBytes(value ?? "");
 			WriteInteger(output, flags, prefixBits, data.Length);
-			output.M(data);
+			output.Write(data);
 		}
 
 		private static string ReadString(PacketBuffer2 input, int prefixBits) {
-			bool huffman = (input.l(input.e()) & (1 << prefixBits)) != 0;
+			bool huffman = (input.GetByteAt(input.GetPosition()) & (1 << prefixBits)) != 0;
 			int length = (int)ReadInteger(input, prefixBits);
-			byte[] data = input.fj(length);
+			byte[] data = input.ReadBytes(length);
 			return huffman ? HuffmanCoder.q(data) : Encoding.UTF8.GetString(data);
 		}
 
 		/// <summary>Drops the bytes read so far from a stream buffer; the rest waits for more data.</summary>
 		internal static void Compact(PacketBuffer2 buffer) {
-			byte[] rest = buffer.Y(buffer.e());
+			byte[] rest = buffer.CopyFrom(buffer.GetPosition());
 			buffer.ResetBuffer();
-			buffer.M(rest);
-			buffer.M();
+			buffer.Write(rest);
+			buffer.Rewind();
 		}
 
 		/// <summary>The QPACK static table (RFC 9204, appendix A): names and values.</summary>

@@ -195,15 +195,15 @@ namespace CloudStorage
             var headerBlock = new ByteReader();
             var encoderInstructions = new ByteReader();
             qpack.g(headers, encoderInstructions, headerBlock);
-            if (encoderInstructions.v() > 0) {
-                await gbs.E(ourEncoderStreamId, encoderInstructions.l(), 0, encoderInstructions.v());
+            if (encoderInstructions.GetLength() > 0) {
+                await gbs.E(ourEncoderStreamId, encoderInstructions.ToArray(), 0, encoderInstructions.GetLength());
             }
             var headersFrame = new HeadersFrame();
-            headersFrame.v(headerBlock.l());
+            headersFrame.v(headerBlock.ToArray());
             WriteLog(3, "==> stream id: " + streamId + ", frame: " + headersFrame, "Frame");
             var buffer = new PacketBuffer2();
             headersFrame.dm(buffer);
-            await gbs.C(streamId, buffer.l(), 0, buffer.v(), endStream);
+            await gbs.C(streamId, buffer.ToArray(), 0, buffer.GetLength(), endStream);
         }
 
         public async Task SendBodyAsync(long streamId, IAuthMethod body, bool closeBody)
@@ -299,7 +299,7 @@ namespace CloudStorage
             // A negative streamType writes no type prefix. This is used for frames on streams
             // whose type was already written.
             if (streamType >= 0)
-                buffer.q(streamType);
+                buffer.WriteUInt8(streamType);
             var stringBuilder = new StringBuilder();
             for (int index = 0; index < frames.Count; index++)
             {
@@ -311,7 +311,7 @@ namespace CloudStorage
                 }
                 stringBuilder.Append("Sending (StreamId:" + streamId + ", StreamName:" + GetStreamName(streamId) + ")\r\n==> " + frame);
             }
-            await gbs.C(streamId, buffer.l(), 0, buffer.v(), endStream);
+            await gbs.C(streamId, buffer.ToArray(), 0, buffer.GetLength(), endStream);
             WriteLog(3, stringBuilder.ToString(), "Info");
         }
 
@@ -320,10 +320,10 @@ namespace CloudStorage
             var encoding = new PacketBuffer2();
             if (streamType >= 0)
             {
-                encoding.q(streamType);
+                encoding.WriteUInt8(streamType);
             }
             frame.dm(encoding);
-            await gbs.C(streamId, encoding.l(), 0, encoding.v(), endStream);
+            await gbs.C(streamId, encoding.ToArray(), 0, encoding.GetLength(), endStream);
             WriteLog(3, "Sending (StreamId:" + streamId + ", StreamName:" + GetStreamName(streamId) + ")", "Info");
             WriteLog(3, "==> " + frame, "Frame");
         }
@@ -407,8 +407,8 @@ namespace CloudStorage
                             var pushId = pushHeader.ReadVarInt();
                             CollectionUtil.j(pushStreams, streamId, pushId);
                             WriteLog(3, "Peer Push Stream opened(id=" + streamId + ", push id=" + pushId + ")", "Info");
-                            offset += pushHeader.e();
-                            length -= pushHeader.e();
+                            offset += pushHeader.GetPosition();
+                            length -= pushHeader.GetPosition();
                         }
                         else if (streamType == 2)
                         {
@@ -435,24 +435,24 @@ namespace CloudStorage
                 }
                 // Moves the write position to the end of any leftover bytes, so new data is
                 // appended behind an unfinished frame from an earlier call.
-                buffer.W(buffer.v());
-                buffer.c(data, offset, length);
-                if (buffer.v() == 0)
+                buffer.SetPosition(buffer.GetLength());
+                buffer.Write(data, offset, length);
+                if (buffer.GetLength() == 0)
                 {
                     return;
                 }
                 // Goes back to reading from the start of the combined bytes.
-                buffer.M();
+                buffer.Rewind();
                 if (streamId == this.peerEncoderStreamId)
                 {
                     var decoderInstructions = new PacketBuffer2();
                     qpack.C(buffer, (ByteReader) decoderInstructions);
-                    if (decoderInstructions.v() > 0)
+                    if (decoderInstructions.GetLength() > 0)
                     {
                         // Acknowledgements produced by decoding the peer's encoder instructions go
                         // back on our decoder stream. Our decoder stream must already be open for
                         // this.
-                        await gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                        await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                     }
                 }
                 else if (streamId == peerDecoderStreamId)
@@ -464,7 +464,7 @@ namespace CloudStorage
                     // Frames are parsed until the buffer is empty or only an incomplete frame is
                     // left. A null from dc means a partial frame, which stays buffered for the
                     // next call.
-                    while (buffer.a() > 0)
+                    while (buffer.GetRemaining() > 0)
                     {
                         // A HEADERS frame whose field section needs table entries still to come waits,
                         // with what follows it, until the peer's encoder stream brings them.
@@ -513,9 +513,9 @@ namespace CloudStorage
                 // Header blocks are decoded with this stream's ID, so the QPACK context can track
                 // references per request stream.
                 qpack.C(((HeadersFrame) frame).v(), headers, streamId, (ByteReader) decoderInstructions);
-                if (decoderInstructions.v() > 0)
+                if (decoderInstructions.GetLength() > 0)
                 {
-                    await gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                    await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                 }
                 // The request layer needs ":status" before any other header, so it is moved to the
                 // front before the pairs are sent on.
@@ -554,9 +554,9 @@ namespace CloudStorage
                 this.pushHeaders.Clear();
                 var decoderInstructions = new PacketBuffer2();
                 qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, (ByteReader) decoderInstructions);
-                if (decoderInstructions.v() > 0)
+                if (decoderInstructions.GetLength() > 0)
                 {
-                    await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                    await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                 }
             }
         }
@@ -607,7 +607,7 @@ namespace CloudStorage
                 return true;
             }
             var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
-            if (buffer != null && buffer.v() > 0)
+            if (buffer != null && buffer.GetLength() > 0)
             {
                 return false;
             }

@@ -293,7 +293,7 @@ namespace CloudStorage
 				{
 					// One datagram can carry several coalesced packets, so parsing continues until
 					// the reader is empty.
-					while (reader.a() > 0)
+					while (reader.GetRemaining() > 0)
 					{
 						// Until 1-RTT keys exist, packets whose keys are not derived yet cannot be
 						// decrypted. The whole datagram is copied and kept, and the rest of it is
@@ -1363,7 +1363,7 @@ namespace CloudStorage
 				// the socket here.
 				if (options != null)
 				{
-					var data = packetWriter.l();
+					var data = packetWriter.ToArray();
 					await options.x(data, GetRemoteHost(), GetLocalPort());
 				}
 				else
@@ -1378,7 +1378,7 @@ namespace CloudStorage
 							{
 								await k();
 							}
-							await SendSegmentAsync(packetWriter.I(), 0, packetWriter.v());
+							await SendSegmentAsync(packetWriter.GetArray(), 0, packetWriter.GetLength());
 							break;
 						}
 						catch (ApiException ex)

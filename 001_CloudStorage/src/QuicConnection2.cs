@@ -340,7 +340,7 @@ namespace CloudStorage
                     // Packets are processed one at a time from a datagram that may hold several.
                     // Parsing stops at the first failure or queued packet, and the rest of the
                     // datagram is skipped.
-                    while (buffer.a() > 0)
+                    while (buffer.GetRemaining() > 0)
                     {
                         QuicPacket packet;
                         if (!this.handshakeDone)
@@ -1445,7 +1445,7 @@ namespace CloudStorage
 
                 if (transport != null)
                 {
-                    byte[] bytes = sendBuffer.l();
+                    byte[] bytes = sendBuffer.ToArray();
                     transport.x(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
                 }
                 else
@@ -1461,7 +1461,7 @@ namespace CloudStorage
                                 this.Ok();
                             }
 
-                            J(sendBuffer.I(), 0, sendBuffer.v());
+                            J(sendBuffer.GetArray(), 0, sendBuffer.GetLength());
                             break;
                         }
                         catch (ServiceException error)

@@ -50,17 +50,17 @@ namespace CloudStorage {
 		public virtual void Ad(PacketBuffer2 output, TlsSession tls) {
 			PacketBuffer2 payload = new PacketBuffer2();
 			for (int i = 0; i < frames.Count; i++) ((Frame2)frames[i]).WriteTo(payload);
-			byte[] plain = payload.l();
+			byte[] plain = payload.ToArray();
 			PacketKeys keys = GetWriteKeys(tls);
 			if (keys == null) throw new ApiException(-1, "No keys to protect the " + K() + " packet.");
-			int start = output.v();
+			int start = output.GetLength();
 			WriteHeader(output, tls, PacketNumberLength + plain.Length + 16);
-			int pnOffset = output.v();
-			output.fE((int)packetNumber);
-			byte[] header = output.W(start, output.v() - start);
-			output.M(keys.Seal(packetNumber, header, plain));
-			keys.ProtectHeader(output.I(), start, pnOffset, PacketNumberLength);
-			encodedLength = output.v() - start;
+			int pnOffset = output.GetLength();
+			output.WriteInt32((int)packetNumber);
+			byte[] header = output.CopyRange(start, output.GetLength() - start);
+			output.Write(keys.Seal(packetNumber, header, plain));
+			keys.ProtectHeader(output.GetArray(), start, pnOffset, PacketNumberLength);
+			encodedLength = output.GetLength() - start;
 		}
 
 		public const int PacketNumberLength = 4;
@@ -68,28 +68,28 @@ namespace CloudStorage {
 		/// <summary>The type of the next packet in reader, without reading it: its first byte, masked to the long
 		/// header type (0xC0 Initial, 0xD0 0-RTT, 0xE0 Handshake, 0xF0 Retry) or 0x40 for a short header.</summary>
 		public static int v(PacketBuffer2 reader) {
-			int first = reader.l(reader.e());
+			int first = reader.GetByteAt(reader.GetPosition());
 			return (first & 0x80) != 0 ? first & 0xF0 : 0x40;
 		}
 
 		/// <summary>Reads and unprotects the next packet of the datagram in reader.</summary>
 		public static QuicPacket p(PacketBuffer2 reader, TlsSession tls) {
-			int start = reader.e();
-			int first = reader.n();
+			int start = reader.GetPosition();
+			int first = reader.ReadUInt8();
 			if ((first & 0x80) == 0) {
 				OneRttPacket shortPacket = new OneRttPacket();
-				shortPacket.destinationId = reader.fj(tls.LocalIdLength);
-				shortPacket.Open(reader, tls, start, reader.v(), tls.GetReadKeys(2));
+				shortPacket.destinationId = reader.ReadBytes(tls.LocalIdLength);
+				shortPacket.Open(reader, tls, start, reader.GetLength(), tls.GetReadKeys(2));
 				return shortPacket;
 			}
-			int version = (int)reader.fs(4);
-			byte[] destination = reader.fj(reader.n());
-			byte[] source = reader.fj(reader.n());
+			int version = (int)reader.ReadBigEndian(4);
+			byte[] destination = reader.ReadBytes(reader.ReadUInt8());
+			byte[] source = reader.ReadBytes(reader.ReadUInt8());
 			if (version == 0) {
 				VersionNegotiationPacket negotiation = new VersionNegotiationPacket();
 				negotiation.destinationId = destination;
 				negotiation.C(source);
-				while (reader.a() >= 4) negotiation.Versions.Add((int)reader.fs(4));
+				while (reader.GetRemaining() >= 4) negotiation.Versions.Add((int)reader.ReadBigEndian(4));
 				return negotiation;
 			}
 			int type = (first & 0x30) >> 4;
@@ -98,11 +98,11 @@ namespace CloudStorage {
 				retry.destinationId = destination;
 				retry.C(source);
 				retry.J(version);
-				byte[] rest = reader.J();
+				byte[] rest = reader.ReadRest();
 				if (rest.Length < 16) throw new ApiException(-1, "Failed to decode RETRY packet.");
 				retry.Token = StringUtil2.U(rest, 0, rest.Length - 16);
 				retry.Tag = StringUtil2.U(rest, rest.Length - 16, 16);
-				retry.Pseudo = StringUtil2.U(reader.I(), start, reader.v() - start - 16);
+				retry.Pseudo = StringUtil2.U(reader.GetArray(), start, reader.GetLength() - start - 16);
 				tls.OnRetry(retry);
 				return retry;
 			}
@@ -113,19 +113,19 @@ namespace CloudStorage {
 			packet.destinationId = destination;
 			packet.C(source);
 			packet.J(version);
-			if (type == 0) ((InitialPacket)packet).Token = reader.fj((int)reader.ReadVarInt());
+			if (type == 0) ((InitialPacket)packet).Token = reader.ReadBytes((int)reader.ReadVarInt());
 			long length = reader.ReadVarInt();
-			if (length < 0 || length > reader.a()) throw new ApiException(-1, "Failed to decode the packet length.");
-			packet.Open(reader, tls, start, reader.e() + (int)length, tls.GetReadKeys(packet.uh()));
+			if (length < 0 || length > reader.GetRemaining()) throw new ApiException(-1, "Failed to decode the packet length.");
+			packet.Open(reader, tls, start, reader.GetPosition() + (int)length, tls.GetReadKeys(packet.uh()));
 			return packet;
 		}
 
 		/// <summary>Removes header protection, decrypts the payload that ends at end and reads its frames.</summary>
 		protected void Open(PacketBuffer2 reader, TlsSession tls, int start, int end, PacketKeys keys) {
 			if (keys == null) throw new ApiException(-1, "No keys to decrypt the " + K() + " packet.");
-			int pnOffset = reader.e();
+			int pnOffset = reader.GetPosition();
 			if (end - pnOffset < 20) throw new ApiException(-1, "The " + K() + " packet is too short.");
-			byte[] data = StringUtil2.U(reader.I(), start, end - start);
+			byte[] data = StringUtil2.U(reader.GetArray(), start, end - start);
 			int pnLength = keys.UnprotectHeader(data, 0, pnOffset - start);
 			long truncated = 0;
 			for (int i = 0; i < pnLength; i++) truncated = truncated << 8 | data[pnOffset - start + i];
@@ -136,7 +136,7 @@ namespace CloudStorage {
 			byte[] plain = keys.Open(packetNumber, header, sealedData);
 			frames = Frame2.ParseFrames(plain);
 			encodedLength = end - start;
-			reader.W(end);
+			reader.SetPosition(end);
 		}
 
 		/// <summary>RFC 9000, appendix A.3.</summary>
@@ -175,12 +175,12 @@ namespace CloudStorage {
 		protected virtual void WriteToken(PacketBuffer2 output, TlsSession tls) { }
 
 		protected override void WriteHeader(PacketBuffer2 output, TlsSession tls, int payloadLength) {
-			output.q(0xC0 | TypeBits << 4 | (PacketNumberLength - 1));
-			output.fE(version);
-			output.q(destinationId.Length);
-			output.M(destinationId);
-			output.q(sourceId.Length);
-			output.M(sourceId);
+			output.WriteUInt8(0xC0 | TypeBits << 4 | (PacketNumberLength - 1));
+			output.WriteInt32(version);
+			output.WriteUInt8(destinationId.Length);
+			output.Write(destinationId);
+			output.WriteUInt8(sourceId.Length);
+			output.Write(sourceId);
 			WriteToken(output, tls);
 			output.WriteVarInt(payloadLength);
 		}
@@ -245,8 +245,8 @@ namespace CloudStorage {
 		/// <summary>The destination connection id.</summary>
 		public void x(byte[] id) { destinationId = id ?? new byte[0]; }
 		protected override void WriteHeader(PacketBuffer2 output, TlsSession tls, int payloadLength) {
-			output.q(0x40 | (PacketNumberLength - 1));
-			output.M(destinationId);
+			output.WriteUInt8(0x40 | (PacketNumberLength - 1));
+			output.Write(destinationId);
 		}
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return tls.GetWriteKeys(2); }
 	}

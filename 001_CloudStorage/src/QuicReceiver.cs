@@ -873,30 +873,30 @@ namespace CloudStorage
 		{
 			if (d >= 0L && d <= 63L)
 			{
-				this.H((byte)d);
+				this.WriteByte((byte)d);
 			}
 			else if (d >= 0L && d <= 16383L)
 			{
-				this.q((int)(d >> 8 | 64L));
-				this.q((int)(d & 255L));
+				this.WriteUInt8((int)(d >> 8 | 64L));
+				this.WriteUInt8((int)(d & 255L));
 			}
 			else if (d >= 0L && d <= 1073741823L)
 			{
-				this.q((int)(d >> 24 & 255L | 128L));
-				this.q((int)(d >> 16 & 255L));
-				this.q((int)(d >> 8 & 255L));
-				this.q((int)(d & 255L));
+				this.WriteUInt8((int)(d >> 24 & 255L | 128L));
+				this.WriteUInt8((int)(d >> 16 & 255L));
+				this.WriteUInt8((int)(d >> 8 & 255L));
+				this.WriteUInt8((int)(d & 255L));
 			}
 			else if (d >= 0L && d <= 4611686018427387903L)
 			{
-				this.q((int)(d >> 56 & 255L | 192L));
-				this.q((int)(d >> 48 & 255L));
-				this.q((int)(d >> 40 & 255L));
-				this.q((int)(d >> 32 & 255L));
-				this.q((int)(d >> 24 & 255L));
-				this.q((int)(d >> 16 & 255L));
-				this.q((int)(d >> 8 & 255L));
-				this.q((int)(d & 255L));
+				this.WriteUInt8((int)(d >> 56 & 255L | 192L));
+				this.WriteUInt8((int)(d >> 48 & 255L));
+				this.WriteUInt8((int)(d >> 40 & 255L));
+				this.WriteUInt8((int)(d >> 32 & 255L));
+				this.WriteUInt8((int)(d >> 24 & 255L));
+				this.WriteUInt8((int)(d >> 16 & 255L));
+				this.WriteUInt8((int)(d >> 8 & 255L));
+				this.WriteUInt8((int)(d & 255L));
 			}
 			else
 			{
@@ -933,7 +933,7 @@ namespace CloudStorage
 
 		public long ReadVarIntAndLength(int[] W)
 		{
-			long a = this.n() & 255L;
+			long a = this.ReadUInt8() & 255L;
 			int b = 1 << ((int)(a & 192L) >> 6);
 			a &= 63L;
 			if (W != null && W.Length != 0)
@@ -946,15 +946,15 @@ namespace CloudStorage
 			}
 			else if (b == 2)
 			{
-				return a << 8 | this.n() & 255L;
+				return a << 8 | this.ReadUInt8() & 255L;
 			}
 			else if (b == 4)
 			{
-				return a << 24 | this.r();
+				return a << 24 | this.ReadUInt24();
 			}
 			else if (b == 8)
 			{
-				return a << 56 | this.fs(7);
+				return a << 56 | this.ReadBigEndian(7);
 			}
 			else
 			{
@@ -990,7 +990,7 @@ namespace CloudStorage
 			this.WriteVarInt((long)d.Length);
 			if (d.Length != 0)
 			{
-				this.M(d);
+				this.Write(d);
 			}
 		}
 
@@ -1024,7 +1024,7 @@ namespace CloudStorage
 		{
 			PacketBuffer2 b = new PacketBuffer2();
 			this.WriteTo(b);
-			return b.v();
+			return b.GetLength();
 		}
 
 		public static Frame2 CreateFrame(int a)
@@ -1121,9 +1121,9 @@ namespace CloudStorage
 		{
 			ObjectList2 d = new ObjectList2();
 			PacketBuffer2 b = new PacketBuffer2(a);
-			while (b.a() > 0)
+			while (b.GetRemaining() > 0)
 			{
-				int c = b.n();
+				int c = b.ReadUInt8();
 				Frame2 e = Frame2.CreateFrame(c);
 				e.ReadFrom(b);
 				d.Add((object)e);
@@ -1160,13 +1160,13 @@ namespace CloudStorage
 
 		public override void ReadFrom(PacketBuffer2 a)
 		{
-			int px = a.e();
+			int px = a.GetPosition();
 			int x = px;
-			while (x < a.v() && a.l(x) == 0)
+			while (x < a.GetLength() && a.GetByteAt(x) == 0)
 			{
 				x++;
 			}
-			a.W(x);
+			a.SetPosition(x);
 			this.PaddingLength = x - px;
 		}
 
@@ -1177,7 +1177,7 @@ namespace CloudStorage
 			{
 				p2[i] = 0;
 			}
-			a.M(p2);
+			a.Write(p2);
 		}
 
 		public override string ToString()
@@ -1194,7 +1194,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(1);
+			a.WriteUInt8(1);
 		}
 
 		public override string ToString()
@@ -1224,7 +1224,7 @@ namespace CloudStorage
 			this.AckDelay = (int)a.ReadVarInt();
 			long rangeCount = a.ReadVarInt();
 			int k = (int)a.ReadVarInt();
-			if (rangeCount < 0L || rangeCount > (long)(a.a() / 2))
+			if (rangeCount < 0L || rangeCount > (long)(a.GetRemaining() / 2))
 			{
 				throw new ApiException(-1, "Failed to decode ACK frame.");
 			}
@@ -1246,7 +1246,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(2);
+			a.WriteUInt8(2);
 			a.WriteVarInt(this.AckRanges[1]);
 			a.WriteVarInt((long)this.AckDelay);
 			a.WriteVarInt((long)(this.AckRanges.Length / 2 - 1));
@@ -1355,7 +1355,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(4);
+			a.WriteUInt8(4);
 			a.WriteVarInt(this.StreamId);
 			a.WriteVarInt(this.AppErrorCode);
 			a.WriteVarInt(this.FinalSize);
@@ -1392,7 +1392,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(5);
+			a.WriteUInt8(5);
 			a.WriteVarInt(this.StreamId);
 			a.WriteVarInt(this.AppErrorCode);
 		}
@@ -1424,16 +1424,16 @@ namespace CloudStorage
 		{
 			this.Offset = a.ReadVarInt();
 			long length = a.ReadVarInt();
-			if (length < 0L || length > (long)a.a())
+			if (length < 0L || length > (long)a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode CRYPTO frame.");
 			}
-			this.Data = a.fj((int)length);
+			this.Data = a.ReadBytes((int)length);
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(6);
+			a.WriteUInt8(6);
 			a.WriteVarInt(this.Offset);
 			a.WriteBytesWithLength(this.Data);
 		}
@@ -1455,17 +1455,17 @@ namespace CloudStorage
 		public override void ReadFrom(PacketBuffer2 a)
 		{
 			long tokenLength = a.ReadVarInt();
-			if (tokenLength < 0L || tokenLength > (long)a.a())
+			if (tokenLength < 0L || tokenLength > (long)a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode NEW_TOKEN frame.");
 			}
 			int length = (int)tokenLength;
-			this.Token = a.fj(length);
+			this.Token = a.ReadBytes(length);
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(7);
+			a.WriteUInt8(7);
 			a.WriteBytesWithLength(this.Token);
 		}
 
@@ -1544,7 +1544,7 @@ namespace CloudStorage
 			if (this.GetEncodedLength())
 			{
 				long length = a.ReadVarInt();
-				if (length < 0L || length > (long)a.a())
+				if (length < 0L || length > (long)a.GetRemaining())
 				{
 					throw new ApiException(-1, "Failed to decode STREAM frame.");
 				}
@@ -1556,17 +1556,17 @@ namespace CloudStorage
 			}
 			if (this.DataLength >= 0)
 			{
-				this.Data = a.fj(this.DataLength);
+				this.Data = a.ReadBytes(this.DataLength);
 			}
 			else
 			{
-				this.Data = a.J();
+				this.Data = a.ReadRest();
 			}
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(this.frameType);
+			a.WriteUInt8(this.frameType);
 			a.WriteVarInt(this.StreamId);
 			if (!(this.StreamOffset < 0L))
 			{
@@ -1576,7 +1576,7 @@ namespace CloudStorage
 			{
 				a.WriteVarInt((long)this.DataLength);
 			}
-			a.M(this.Data);
+			a.Write(this.Data);
 		}
 
 		public override string ToString()
@@ -1606,7 +1606,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(16);
+			a.WriteUInt8(16);
 			a.WriteVarInt(this.MaxData);
 		}
 
@@ -1641,7 +1641,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(17);
+			a.WriteUInt8(17);
 			a.WriteVarInt(this.StreamId);
 			a.WriteVarInt(this.MaxStreamData);
 		}
@@ -1667,7 +1667,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(this.frameType);
+			a.WriteUInt8(this.frameType);
 			a.WriteVarInt(this.MaxStreams);
 		}
 
@@ -1698,7 +1698,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(20);
+			a.WriteUInt8(20);
 			a.WriteVarInt(this.DataLimit);
 		}
 
@@ -1733,7 +1733,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(21);
+			a.WriteUInt8(21);
 			a.WriteVarInt(this.StreamId);
 			a.WriteVarInt(this.MaxStreamData);
 		}
@@ -1759,7 +1759,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(22);
+			a.WriteUInt8(22);
 			a.WriteVarInt(this.MaxStreams);
 		}
 
@@ -1787,19 +1787,19 @@ namespace CloudStorage
 		{
 			this.SequenceNumber = a.ReadVarInt();
 			this.RetirePriorTo = a.ReadVarInt();
-			int i = a.n() & 255;
-			this.ConnectionId = a.fj(i);
-			this.StatelessResetToken = a.fj(16);
+			int i = a.ReadUInt8() & 255;
+			this.ConnectionId = a.ReadBytes(i);
+			this.StatelessResetToken = a.ReadBytes(16);
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(24);
+			a.WriteUInt8(24);
 			a.WriteVarInt(this.SequenceNumber);
 			a.WriteVarInt(this.RetirePriorTo);
-			a.q(this.ConnectionId.Length);
-			a.M(this.ConnectionId);
-			a.M(this.StatelessResetToken);
+			a.WriteUInt8(this.ConnectionId.Length);
+			a.Write(this.ConnectionId);
+			a.Write(this.StatelessResetToken);
 		}
 
 		public override string ToString()
@@ -1823,7 +1823,7 @@ namespace CloudStorage
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(25);
+			a.WriteUInt8(25);
 			a.WriteVarInt(this.SequenceNumber);
 		}
 
@@ -1843,13 +1843,13 @@ namespace CloudStorage
 
 		public override void ReadFrom(PacketBuffer2 a)
 		{
-			this.Data = a.fj(8);
+			this.Data = a.ReadBytes(8);
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(26);
-			a.M(this.Data);
+			a.WriteUInt8(26);
+			a.Write(this.Data);
 		}
 
 		public override string ToString()
@@ -1868,13 +1868,13 @@ namespace CloudStorage
 
 		public override void ReadFrom(PacketBuffer2 a)
 		{
-			this.Data = a.fj(8);
+			this.Data = a.ReadBytes(8);
 		}
 
 		public override void WriteTo(PacketBuffer2 a)
 		{
-			a.q(27);
-			a.M(this.Data);
+			a.WriteUInt8(27);
+			a.Write(this.Data);
 		}
 
 		public override string ToString()

@@ -36,7 +36,7 @@ namespace CloudStorage {
 			Put(output, 0x0b, O);
 			output.WriteVarInt(0x0f);
 			output.WriteBytesWithLength(hos);
-			return output.l();
+			return output.ToArray();
 		}
 
 		/// <summary>Reads the peer's quic_transport_parameters extension value (absent ones are 0, as RFC 9000 says,
@@ -44,10 +44,10 @@ namespace CloudStorage {
 		public static TransportParameters Decode(byte[] data) {
 			TransportParameters result = new TransportParameters { H = 0, f = 0, L = 0, n = 0, StreamData = 0, StreamDataUni = 0 };
 			PacketBuffer2 input = new PacketBuffer2(data);
-			while (input.a() > 0) {
+			while (input.GetRemaining() > 0) {
 				long id = input.ReadVarInt();
 				int length = (int)input.ReadVarInt();
-				byte[] value = input.fj(length);
+				byte[] value = input.ReadBytes(length);
 				PacketBuffer2 field = new PacketBuffer2(value);
 				switch (id) {
 					case 0x01: result.H = (int)field.ReadVarInt(); break;
@@ -125,12 +125,12 @@ namespace CloudStorage {
 			J = a.ReadVarInt();
 			if (frameType == 28) ErrorFrameType = a.ReadVarInt();
 			long length = a.ReadVarInt();
-			if (length < 0 || length > a.a()) throw new ApiException(-1, "Failed to decode CONNECTION_CLOSE frame.");
-			C = a.fj((int)length);
+			if (length < 0 || length > a.GetRemaining()) throw new ApiException(-1, "Failed to decode CONNECTION_CLOSE frame.");
+			C = a.ReadBytes((int)length);
 		}
 
 		public override void WriteTo(PacketBuffer2 a) {
-			a.q(frameType);
+			a.WriteUInt8(frameType);
 			a.WriteVarInt(J);
 			if (frameType == 28) a.WriteVarInt(ErrorFrameType);
 			a.WriteBytesWithLength(C);
@@ -142,7 +142,7 @@ namespace CloudStorage {
 	/// <summary>HANDSHAKE_DONE (server to client: the handshake is confirmed).</summary>
 	internal sealed class HandshakeDoneFrame : Frame2 {
 		public HandshakeDoneFrame() { frameType = 30; }
-		public override void WriteTo(PacketBuffer2 a) { a.q(30); }
+		public override void WriteTo(PacketBuffer2 a) { a.WriteUInt8(30); }
 		public override string ToString() { return "HANDSHAKE_DONE"; }
 	}
 }

@@ -265,8 +265,8 @@ namespace CloudStorage {
 				key = rsa.Parameters();
 			}
 			byte[] encrypted = RsaMath.Encrypt(key, preMasterSecret);
-			if (uX()) message.D(encrypted.Length);
-			message.M(encrypted);
+			if (uX()) message.WriteUInt16(encrypted.Length);
+			message.Write(encrypted);
 		}
 		/// <summary>Decrypts an encrypted pre-master secret with our key (48 random bytes when it does not decrypt).</summary>
 		public byte[] U(byte[] encrypted) {

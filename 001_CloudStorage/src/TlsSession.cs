@@ -143,7 +143,7 @@ namespace CloudStorage {
 			PutExtension(extensions, 43, new byte[] { 2, 3, 4 });
 			PutExtension(extensions, 51, Asn1Node.Concat(U16(36), U16(0x001d), U16(32), X25519.Multiply(privateKey, X25519.BasePoint)));
 			PutExtension(extensions, 0x39, parameters.Encode());
-			byte[] ext = extensions.l();
+			byte[] ext = extensions.ToArray();
 			byte[] body = Asn1Node.Concat(new byte[] { 3, 3 }, random, new byte[] { 0 }, U16(2), U16(0x1301), new byte[] { 1, 0 }, U16(ext.Length), ext);
 			byte[] message = Message(1, body);
 			transcript.Write(message, 0, message.Length);
@@ -180,10 +180,10 @@ namespace CloudStorage {
 					transcript.Write(message, 0, message.Length);
 					break;
 				case 11:
-					body.p(body.n());
-					body.r();
-					if (body.a() < 3) throw new ApiException(1999, "The server sent no certificate.");
-					serverCertificate = body.fj(body.r());
+					body.Skip(body.ReadUInt8());
+					body.ReadUInt24();
+					if (body.GetRemaining() < 3) throw new ApiException(1999, "The server sent no certificate.");
+					serverCertificate = body.ReadBytes(body.ReadUInt24());
 					transcript.Write(message, 0, message.Length);
 					AuthenticateServer();
 					break;
@@ -202,20 +202,20 @@ namespace CloudStorage {
 		}
 
 		private void ReadServerHello(PacketBuffer2 body) {
-			body.p(2);
-			byte[] random = body.fj(32);
+			body.Skip(2);
+			byte[] random = body.ReadBytes(32);
 			if (ByteBuffer3.S(random, HashFactory.I(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
 				throw new ApiException(1999, "TLS HelloRetryRequest is not supported.");
 			}
-			body.p(body.n());
+			body.Skip(body.ReadUInt8());
 			int suite = body.ReadUInt16();
 			if (suite != 0x1301) throw new ApiException(1999, "The server chose an unsupported cipher suite: " + suite);
-			body.n();
-			int end = body.ReadUInt16() + body.e();
+			body.ReadUInt8();
+			int end = body.ReadUInt16() + body.GetPosition();
 			byte[] serverShare = null;
-			while (body.e() < end) {
+			while (body.GetPosition() < end) {
 				int extType = body.ReadUInt16();
-				byte[] value = body.fj(body.ReadUInt16());
+				byte[] value = body.ReadBytes(body.ReadUInt16());
 				if (extType == 51 && value.Length >= 4) serverShare = StringUtil2.U(value, 4, value.Length - 4);
 			}
 			if (serverShare == null) throw new ApiException(1999, "The ServerHello has no key share.");
@@ -233,10 +233,10 @@ namespace CloudStorage {
 		}
 
 		private void ReadEncryptedExtensions(PacketBuffer2 body) {
-			int end = body.ReadUInt16() + body.e();
-			while (body.e() < end) {
+			int end = body.ReadUInt16() + body.GetPosition();
+			while (body.GetPosition() < end) {
 				int extType = body.ReadUInt16();
-				byte[] value = body.fj(body.ReadUInt16());
+				byte[] value = body.ReadBytes(body.ReadUInt16());
 				if (extType == 0x39) peerParameters = TransportParameters.Decode(value);
 				else if (extType == 16 && value.Length > 3) negotiatedAlpn = Encoding.ASCII.GetString(value, 3, value[2]);
 			}
@@ -245,7 +245,7 @@ namespace CloudStorage {
 
 		private async Task FinishAsync(PacketBuffer2 body, byte[] message) {
 			byte[] expected = HashFactory.HMAC(Hash, ExpandLabel(serverHandshakeSecret, "finished", 32), TranscriptHash());
-			if (!ByteBuffer3.S(expected, body.J())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
+			if (!ByteBuffer3.S(expected, body.ReadRest())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
 			transcript.Write(message, 0, message.Length);
 			byte[] hash = TranscriptHash();
 			byte[] master = CipherSuiteNames.l(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);
@@ -312,7 +312,7 @@ namespace CloudStorage {
 		/// <summary>CertificateVerify (RFC 8446 4.4.3): the server's signature over the transcript with its certificate's key.</summary>
 		private void VerifyServerSignature(PacketBuffer2 body) {
 			int scheme = body.ReadUInt16();
-			byte[] signature = body.fj(body.ReadUInt16());
+			byte[] signature = body.ReadBytes(body.ReadUInt16());
 			byte[] content = Asn1Node.Concat(Encoding.ASCII.GetBytes(new string(' ', 64) + "TLS 1.3, server CertificateVerify"), new byte[] { 0 }, TranscriptHash());
 			TlsContext context = new TlsContext();
 			context.iij = 772;
@@ -337,9 +337,9 @@ namespace CloudStorage {
 			return Asn1Node.Concat(new byte[] { (byte)type, (byte)(body.Length >> 16), (byte)(body.Length >> 8), (byte)body.Length }, body);
 		}
 		private static void PutExtension(PacketBuffer2 output, int type, byte[] value) {
-			output.M(U16(type));
-			output.M(U16(value.Length));
-			output.M(value);
+			output.Write(U16(type));
+			output.Write(U16(value.Length));
+			output.Write(value);
 		}
 	}
 }

@@ -554,23 +554,23 @@ namespace CloudStorage
         public virtual byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.ff(0);
-            writer.H((byte)type);
-            writer.H((byte)flags);
-            writer.fE(streamId);
-            if (payload != null) writer.M(payload);
-            writer.S(0, payload == null ? 0 : payload.Length);
-            return writer.l();
+            writer.WriteUInt24(0);
+            writer.WriteByte((byte)type);
+            writer.WriteByte((byte)flags);
+            writer.WriteInt32(streamId);
+            if (payload != null) writer.Write(payload);
+            writer.SetUInt24At(0, payload == null ? 0 : payload.Length);
+            return writer.ToArray();
         }
 
         public virtual void Deserialize(byte[] data)
         {
             ByteReader reader = new ByteReader(data);
-            length = reader.r();
-            type = reader.n() & 255;
-            flags = reader.n() & 255;
-            streamId = reader.p();
-            payload = reader.fj(length);
+            length = reader.ReadUInt24();
+            type = reader.ReadUInt8() & 255;
+            flags = reader.ReadUInt8() & 255;
+            streamId = reader.ReadInt32();
+            payload = reader.ReadBytes(length);
         }
 
         private int length = 0;
@@ -616,14 +616,14 @@ namespace CloudStorage
             ByteReader writer = new ByteReader();
             if (padLength > 0)
             {
-                writer.H((byte)padLength);
+                writer.WriteByte((byte)padLength);
                 SetFlags(GetFlags() | 8);
             }
-            writer.M(data);
+            writer.Write(data);
             if (padLength > 0)
-                writer.M(new byte[padLength]);
+                writer.Write(new byte[padLength]);
             SetType(0);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -634,14 +634,14 @@ namespace CloudStorage
             int dataLength = GetLength();
             if ((GetFlags() & 8) == 8)
             {
-                padLength = reader.n() & 255;
+                padLength = reader.ReadUInt8() & 255;
                 dataLength = dataLength - 1 - padLength;
                 if (!(GetPadLength() < GetLength()))
                 {
                     throw new ApiException(1, "PROTOCOL_ERROR: Receive Data Frame with PadLength " + GetPadLength().ToString() + " more than dataLen " + dataLength.ToString() + ".");
                 }
             }
-            data = reader.fj(dataLength);
+            data = reader.ReadBytes(dataLength);
         }
 
         private int padLength = 0;
@@ -718,21 +718,21 @@ namespace CloudStorage
             ByteReader writer = new ByteReader();
             if (padLength > 0)
             {
-                writer.q(padLength);
+                writer.WriteUInt8(padLength);
                 SetFlags(GetFlags() | 8);
             }
             if (HasPriority())
             {
-                writer.fE(streamDependency);
-                writer.q(weight);
+                writer.WriteInt32(streamDependency);
+                writer.WriteUInt8(weight);
             }
-            writer.M(EncodeHeaders(useHuffman, context.gai, context.Y().g(), context.Y().T()));
+            writer.Write(EncodeHeaders(useHuffman, context.gai, context.Y().g(), context.Y().T()));
             if (padLength > 0)
             {
-                writer.M(new byte[padLength]);
+                writer.Write(new byte[padLength]);
             }
             SetType(1);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -742,7 +742,7 @@ namespace CloudStorage
             ByteReader reader = new ByteReader(GetPayload());
             if ((GetFlags() & 8) == 8)
             {
-                padLength = reader.n() & 255;
+                padLength = reader.ReadUInt8() & 255;
                 if (!(padLength < GetLength()))
                 {
                     throw new ApiException(1, "PROTOCOL_ERROR: Received HeadersFrame has padLength greater than dataLength");
@@ -750,10 +750,10 @@ namespace CloudStorage
             }
             if (HasPriority())
             {
-                streamDependency = reader.p();
-                weight = reader.n() & 255;
+                streamDependency = reader.ReadInt32();
+                weight = reader.ReadUInt8() & 255;
             }
-            byte[] block = reader.J();
+            byte[] block = reader.ReadRest();
             headers = DecodeHeaders(block, 0, block.Length - padLength, context);
         }
 
@@ -782,7 +782,7 @@ namespace CloudStorage
         public static int DecodeInteger(ByteReader reader, int prefixBits)
         {
             int max = (1 << prefixBits) - 1;
-            int value = reader.n() & 255 & max;
+            int value = reader.ReadUInt8() & 255 & max;
             if (value < max)
                 return value;
             else
@@ -791,7 +791,7 @@ namespace CloudStorage
                 int next;
                 do
                 {
-                    next = reader.n() & 255;
+                    next = reader.ReadUInt8() & 255;
                     value += (next & 127) * (1 << shift);
                     shift += 7;
                 } while ((next & 128) == 128);
@@ -822,7 +822,7 @@ namespace CloudStorage
                 {
                     byte[] prefix = EncodeInteger(tableIndex, 7);
                     prefix[0] |= 128;
-                    output.M(prefix);
+                    output.Write(prefix);
                 }
                 else
                 {
@@ -840,14 +840,14 @@ namespace CloudStorage
                             prefix = EncodeInteger(tableIndex, 6);
                             prefix[0] |= 64;
                         }
-                        output.M(prefix);
+                        output.Write(prefix);
                     }
                     else
                     {
                         if (neverIndex)
-                            output.H((byte)0);
+                            output.WriteByte((byte)0);
                         else
-                            output.H((byte)64);
+                            output.WriteByte((byte)64);
 
                         if (huffman)
                         {
@@ -855,14 +855,14 @@ namespace CloudStorage
                             int length = encoded.Length;
                             byte[] prefix = EncodeInteger(length, 7);
                             prefix[0] |= 128;
-                            output.M(prefix);
-                            output.c(encoded, 0, length);
+                            output.Write(prefix);
+                            output.Write(encoded, 0, length);
                         }
                         else
                         {
                             byte[] prefix = EncodeInteger(name.Length, 7);
-                            output.M(prefix);
-                            output.M(StringUtil2.GetBytes(name));
+                            output.Write(prefix);
+                            output.Write(StringUtil2.GetBytes(name));
                         }
                     }
 
@@ -872,14 +872,14 @@ namespace CloudStorage
                         int length = encoded.Length;
                         byte[] prefix = EncodeInteger(length, 7);
                         prefix[0] |= 128;
-                        output.M(prefix);
-                        output.c(encoded, 0, length);
+                        output.Write(prefix);
+                        output.Write(encoded, 0, length);
                     }
                     else
                     {
                         byte[] prefix = EncodeInteger(value.Length, 7);
-                        output.M(prefix);
-                        output.M(StringUtil2.GetBytes(value));
+                        output.Write(prefix);
+                        output.Write(StringUtil2.GetBytes(value));
                     }
 
                     if (!neverIndex)
@@ -889,18 +889,18 @@ namespace CloudStorage
                     }
                 }
             }
-            return output.l();
+            return output.ToArray();
         }
 
         private static string ReadString(ByteReader reader)
         {
-            int first = reader.l(reader.e());
+            int first = reader.GetByteAt(reader.GetPosition());
             bool huffman = (first & 128) == 128;
             int length = DecodeInteger(reader, 7);
             if (huffman)
-                return HuffmanCoder.q(reader.fj(length));
+                return HuffmanCoder.q(reader.ReadBytes(length));
             else
-                return StringUtil2.Vm(reader.fj(length));
+                return StringUtil2.Vm(reader.ReadBytes(length));
         }
 
         public static ObjectList2 DecodeHeaders(byte[] block, int offset, int end, ConnectionContext context)
@@ -908,11 +908,11 @@ namespace CloudStorage
             HeaderTable table = context.Y().v();
             ObjectList2 result = new ObjectList2();
             ByteReader reader = new ByteReader(block);
-            while (reader.e() + offset < end)
+            while (reader.GetPosition() + offset < end)
             {
                 int index = 0;
                 string name = "", value = "";
-                int first = reader.l(reader.e());
+                int first = reader.GetByteAt(reader.GetPosition());
                 if ((first & 128) == 128)
                 {
                     index = DecodeInteger(reader, 7);
@@ -928,7 +928,7 @@ namespace CloudStorage
                     }
                     else
                     {
-                        reader.n();
+                        reader.ReadUInt8();
                         name = ReadString(reader);
                     }
                     value = ReadString(reader);
@@ -944,7 +944,7 @@ namespace CloudStorage
                     }
                     else
                     {
-                        reader.n();
+                        reader.ReadUInt8();
                         name = ReadString(reader);
                     }
                     value = ReadString(reader);
@@ -958,7 +958,7 @@ namespace CloudStorage
                     }
                     else
                     {
-                        reader.n();
+                        reader.ReadUInt8();
                         name = ReadString(reader);
                     }
                     value = ReadString(reader);
@@ -984,10 +984,10 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.fE(streamDependency);
-            writer.H((byte)weight);
+            writer.WriteInt32(streamDependency);
+            writer.WriteByte((byte)weight);
             SetType(2);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -995,8 +995,8 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            streamDependency = reader.p();
-            weight = reader.n() & 255;
+            streamDependency = reader.ReadInt32();
+            weight = reader.ReadUInt8() & 255;
         }
 
         private int streamDependency = 0;
@@ -1018,9 +1018,9 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.fE(errorCode);
+            writer.WriteInt32(errorCode);
             SetType(3);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1028,7 +1028,7 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            errorCode = reader.p();
+            errorCode = reader.ReadInt32();
         }
 
         private int errorCode = 0;
@@ -1091,36 +1091,36 @@ namespace CloudStorage
             ByteReader writer = new ByteReader();
             if (headerTableSize != -1)
             {
-                writer.D(1);
-                writer.fE(headerTableSize);
+                writer.WriteUInt16(1);
+                writer.WriteInt32(headerTableSize);
             }
             if (enablePush != -1)
             {
-                writer.D(2);
-                writer.fE(enablePush);
+                writer.WriteUInt16(2);
+                writer.WriteInt32(enablePush);
             }
             if (maxConcurrentStreams != -1)
             {
-                writer.D(3);
-                writer.fE(maxConcurrentStreams);
+                writer.WriteUInt16(3);
+                writer.WriteInt32(maxConcurrentStreams);
             }
             if (initialWindowSize != -1)
             {
-                writer.D(4);
-                writer.fE(initialWindowSize);
+                writer.WriteUInt16(4);
+                writer.WriteInt32(initialWindowSize);
             }
             if (maxFrameSize != -1)
             {
-                writer.D(5);
-                writer.fE(maxFrameSize);
+                writer.WriteUInt16(5);
+                writer.WriteInt32(maxFrameSize);
             }
             if (maxHeaderListSize != -1)
             {
-                writer.D(6);
-                writer.fE(maxHeaderListSize);
+                writer.WriteUInt16(6);
+                writer.WriteInt32(maxHeaderListSize);
             }
             SetType(4);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1128,31 +1128,31 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            while (reader.a() > 0)
+            while (reader.GetRemaining() > 0)
             {
-                int id = reader.b();
+                int id = reader.ReadInt16();
                 switch (id)
                 {
                     case 1:
-                        headerTableSize = reader.p();
+                        headerTableSize = reader.ReadInt32();
                         break;
                     case 2:
-                        enablePush = reader.p();
+                        enablePush = reader.ReadInt32();
                         break;
                     case 3:
-                        maxConcurrentStreams = reader.p();
+                        maxConcurrentStreams = reader.ReadInt32();
                         break;
                     case 4:
-                        initialWindowSize = reader.p();
+                        initialWindowSize = reader.ReadInt32();
                         break;
                     case 5:
-                        maxFrameSize = reader.p();
+                        maxFrameSize = reader.ReadInt32();
                         break;
                     case 6:
-                        maxHeaderListSize = reader.p();
+                        maxHeaderListSize = reader.ReadInt32();
                         break;
                     default:
-                        reader.p();
+                        reader.ReadInt32();
                         break;
                 }
             }
@@ -1194,17 +1194,17 @@ namespace CloudStorage
             ByteReader writer = new ByteReader();
             if (padLength > 0)
             {
-                writer.q(padLength);
+                writer.WriteUInt8(padLength);
                 SetFlags(base.GetFlags() | 8);
             }
-            writer.fE(promisedStreamId);
-            writer.M(headerBlock);
+            writer.WriteInt32(promisedStreamId);
+            writer.Write(headerBlock);
             if (padLength > 0)
             {
-                writer.M(new byte[padLength]);
+                writer.Write(new byte[padLength]);
             }
             SetType(5);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1215,11 +1215,11 @@ namespace CloudStorage
             int length = GetLength();
             if ((base.GetFlags() & 8) == 8)
             {
-                padLength = reader.n() & 255;
+                padLength = reader.ReadUInt8() & 255;
                 length = length - 1 - padLength;
             }
-            promisedStreamId = reader.p();
-            headerBlock = reader.fj(length - 4);
+            promisedStreamId = reader.ReadInt32();
+            headerBlock = reader.ReadBytes(length - 4);
             headers = HeadersFrame.DecodeHeaders(headerBlock, 0, headerBlock.Length - padLength, context);
         }
     }
@@ -1249,9 +1249,9 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.M(opaqueData);
+            writer.Write(opaqueData);
             SetType(6);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1259,7 +1259,7 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            opaqueData = reader.J();
+            opaqueData = reader.ReadRest();
         }
 
         private byte[] opaqueData = null;
@@ -1285,12 +1285,12 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.fE(lastStreamId);
-            writer.fE(errorCode);
+            writer.WriteInt32(lastStreamId);
+            writer.WriteInt32(errorCode);
             if (debugData != null)
-                writer.M(debugData);
+                writer.Write(debugData);
             SetType(7);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1298,10 +1298,10 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            lastStreamId = reader.p();
-            errorCode = reader.p();
-            if (reader.a() > 0)
-                debugData = reader.J();
+            lastStreamId = reader.ReadInt32();
+            errorCode = reader.ReadInt32();
+            if (reader.GetRemaining() > 0)
+                debugData = reader.ReadRest();
         }
 
         private int lastStreamId = 0;
@@ -1324,9 +1324,9 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.fE(windowSizeIncrement);
+            writer.WriteInt32(windowSizeIncrement);
             SetType(8);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1334,7 +1334,7 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            windowSizeIncrement = reader.p();
+            windowSizeIncrement = reader.ReadInt32();
         }
 
         private int windowSizeIncrement = 0;
@@ -1364,9 +1364,9 @@ namespace CloudStorage
         public override byte[] Serialize()
         {
             ByteReader writer = new ByteReader();
-            writer.M(headerBlock);
+            writer.Write(headerBlock);
             SetType(9);
-            SetPayload(writer.l());
+            SetPayload(writer.ToArray());
             return base.Serialize();
         }
 
@@ -1374,7 +1374,7 @@ namespace CloudStorage
         {
             base.Deserialize(frame);
             ByteReader reader = new ByteReader(GetPayload());
-            headerBlock = reader.J();
+            headerBlock = reader.ReadRest();
             headers = HeadersFrame.DecodeHeaders(headerBlock, 0, GetLength(), context);
         }
     }

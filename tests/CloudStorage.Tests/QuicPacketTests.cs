@@ -32,7 +32,7 @@ namespace CloudStorage.Tests {
       Assert.IsType<InitialPacket>(packet);
       Assert.Equal(1L, packet.r());
       Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.o(((InitialPacket)packet).v()));
-      Assert.Equal(0, reader.a());
+      Assert.Equal(0, reader.GetRemaining());
       ObjectList2 frames = packet.x();
       Assert.Equal(2, frames.Count);
       Assert.Equal(0L, ((AckFrame2)frames[0]).GetLargestAcked());
@@ -62,7 +62,7 @@ namespace CloudStorage.Tests {
       PacketBuffer2 output = new PacketBuffer2(new byte[1500]);
       output.ResetBuffer();
       initial.Ad(output, tls);
-      byte[] sent = output.l();
+      byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
       byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
