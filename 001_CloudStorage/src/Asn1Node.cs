@@ -11,7 +11,7 @@ namespace CloudStorage {
 		private List<Asn1Node> children;
 
 		/// <summary>The whole encoding of this element (tag, length and content).</summary>
-		public byte[] C;
+		public byte[] Der;
 
 		public Asn1Node(byte[] data) : this(data, 0, out _) { }
 
@@ -30,13 +30,13 @@ namespace CloudStorage {
 			content = new byte[len];
 			Array.Copy(data, pos, content, 0, len);
 			end = pos + len;
-			C = new byte[end - offset];
-			Array.Copy(data, offset, C, 0, C.Length);
-			if ((tag & 0x20) != 0) Xy();
+			Der = new byte[end - offset];
+			Array.Copy(data, offset, Der, 0, Der.Length);
+			if ((tag & 0x20) != 0) ParseChildren();
 		}
 
 		/// <summary>Parses the children of a constructed element (or of an OCTET/BIT STRING that wraps DER).</summary>
-		public void Xy() {
+		public void ParseChildren() {
 			if (children != null) return;
 			var list = new List<Asn1Node>();
 			int pos = 0, start = tag == 3 && content.Length > 0 ? 1 : 0;
@@ -50,22 +50,22 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The tag byte.</summary>
-		public int a() { return tag; }
+		public int Tag() { return tag; }
 		/// <summary>The number of children.</summary>
-		public int Xm() { return children == null ? 0 : children.Count; }
+		public int ChildCount() { return children == null ? 0 : children.Count; }
 		/// <summary>The child at index.</summary>
-		public Asn1Node Xd(int index) {
+		public Asn1Node Child(int index) {
 			if (children == null || index >= children.Count) throw new ApiException(280, "Invalid ASN.1 structure.");
 			return children[index];
 		}
 		/// <summary>The content bytes from offset.</summary>
-		public byte[] n(int offset) {
+		public byte[] ContentFrom(int offset) {
 			byte[] r = new byte[Math.Max(0, content.Length - offset)];
 			Array.Copy(content, offset, r, 0, r.Length);
 			return r;
 		}
 		/// <summary>The content of an OBJECT IDENTIFIER as dotted text.</summary>
-		public string Xa() {
+		public string DottedOid() {
 			var sb = new StringBuilder();
 			long v = 0;
 			for (int i = 0; i < content.Length; i++) {

@@ -29,28 +29,28 @@ namespace CloudStorage {
 		public CertEntry(byte[] encoded) {
 			der = encoded;
 			Asn1Node cert = new Asn1Node(encoded);
-			Asn1Node tbs = cert.Xd(0);
-			Tbs = tbs.C;
-			Signature = cert.Xd(2).n(1);
+			Asn1Node tbs = cert.Child(0);
+			Tbs = tbs.Der;
+			Signature = cert.Child(2).ContentFrom(1);
 			int i = 0;
-			if (tbs.Xd(0).a() == 0xa0) { version = (int)tbs.Xd(0).Xd(0).Int(); i++; }
-			serial = tbs.Xd(i++).n(0);
-			sigAlgOid = tbs.Xd(i++).Xd(0).Xa();
-			issuer = tbs.Xd(i++);
-			Asn1Node validity = tbs.Xd(i++);
-			notBefore = validity.Xd(0).Time();
-			notAfter = validity.Xd(1).Time();
-			subject = tbs.Xd(i++);
-			Asn1Node spki = tbs.Xd(i++);
-			keyAlgOid = spki.Xd(0).Xd(0).Xa();
+			if (tbs.Child(0).Tag() == 0xa0) { version = (int)tbs.Child(0).Child(0).Int(); i++; }
+			serial = tbs.Child(i++).ContentFrom(0);
+			sigAlgOid = tbs.Child(i++).Child(0).DottedOid();
+			issuer = tbs.Child(i++);
+			Asn1Node validity = tbs.Child(i++);
+			notBefore = validity.Child(0).Time();
+			notAfter = validity.Child(1).Time();
+			subject = tbs.Child(i++);
+			Asn1Node spki = tbs.Child(i++);
+			keyAlgOid = spki.Child(0).Child(0).DottedOid();
 			publicKey = PublicKeyInfo.FromSpki(spki);
-			for (; i < tbs.Xm(); i++) {
-				if (tbs.Xd(i).a() != 0xa3) continue;
-				Asn1Node list = tbs.Xd(i).Xd(0);
-				for (int e = 0; e < list.Xm(); e++) {
-					Asn1Node ext = list.Xd(e);
-					bool critical = ext.Xm() == 3 && ext.Xd(1).n(0).Length > 0 && ext.Xd(1).n(0)[0] != 0;
-					extensions.Add(new CertExtension(ext.Xd(0).Xa(), ext.Xd(ext.Xm() - 1).n(0), critical));
+			for (; i < tbs.ChildCount(); i++) {
+				if (tbs.Child(i).Tag() != 0xa3) continue;
+				Asn1Node list = tbs.Child(i).Child(0);
+				for (int e = 0; e < list.ChildCount(); e++) {
+					Asn1Node ext = list.Child(e);
+					bool critical = ext.ChildCount() == 3 && ext.Child(1).ContentFrom(0).Length > 0 && ext.Child(1).ContentFrom(0)[0] != 0;
+					extensions.Add(new CertExtension(ext.Child(0).DottedOid(), ext.Child(ext.ChildCount() - 1).ContentFrom(0), critical));
 				}
 			}
 		}
@@ -79,8 +79,8 @@ namespace CloudStorage {
 		public string Y() { return NameText(issuer, true); }
 		/// <summary>The issuer in encoding order.</summary>
 		public string C() { return NameText(issuer, false); }
-		public byte[] SubjectDer() { return subject == null ? Constants.j : subject.C; }
-		public byte[] IssuerDer() { return issuer == null ? Constants.j : issuer.C; }
+		public byte[] SubjectDer() { return subject == null ? Constants.j : subject.Der; }
+		public byte[] IssuerDer() { return issuer == null ? Constants.j : issuer.Der; }
 		/// <summary>The start of the validity period (local time, dd-MMM-yyyy HH:mm:ss).</summary>
 		public string D() { return keyOnly || der.Length == 0 ? "" : DateText(notBefore); }
 		/// <summary>The end of the validity period.</summary>
@@ -170,14 +170,14 @@ namespace CloudStorage {
 		public static string NameText(Asn1Node name, bool reverse) {
 			if (name == null) return "";
 			var parts = new List<string>();
-			for (int i = 0; i < name.Xm(); i++) {
-				Asn1Node rdn = name.Xd(i);
-				for (int j = 0; j < rdn.Xm(); j++) {
-					Asn1Node atv = rdn.Xd(j);
-					string oid = atv.Xd(0).Xa();
+			for (int i = 0; i < name.ChildCount(); i++) {
+				Asn1Node rdn = name.Child(i);
+				for (int j = 0; j < rdn.ChildCount(); j++) {
+					Asn1Node atv = rdn.Child(j);
+					string oid = atv.Child(0).DottedOid();
 					string key;
 					if (!AttributeNames.TryGetValue(oid, out key)) key = "OID." + oid;
-					string value = atv.Xd(1).Text();
+					string value = atv.Child(1).Text();
 					if (value.IndexOfAny(new[] { ',', '+', '=', '"', ';' }) >= 0) value = "\"" + value.Replace("\"", "\"\"") + "\"";
 					parts.Add(key + "=" + value);
 				}

@@ -12,11 +12,11 @@ namespace CloudStorage {
 		/// <summary>Parses an encoded GeneralName.</summary>
 		public void H(byte[] encoded) {
 			Asn1Node node = new Asn1Node(encoded);
-			Kind = node.a() & 0x1f;
+			Kind = node.Tag() & 0x1f;
 			switch (Kind) {
-			case 1: case 2: case 6: x = Encoding.ASCII.GetString(node.n(0)); break;
+			case 1: case 2: case 6: x = Encoding.ASCII.GetString(node.ContentFrom(0)); break;
 			case 7:
-				byte[] ip = node.n(0);
+				byte[] ip = node.ContentFrom(0);
 				x = ip.Length == 4 || ip.Length == 16 ? new System.Net.IPAddress(ip).ToString() : null;
 				break;
 			default: x = null; break;
@@ -34,9 +34,9 @@ namespace CloudStorage {
 		private readonly List<GeneralName> names = new List<GeneralName>();
 		public void H(byte[] value) {
 			Asn1Node seq = new Asn1Node(value);
-			for (int i = 0; i < seq.Xm(); i++) {
+			for (int i = 0; i < seq.ChildCount(); i++) {
 				var name = new GeneralName();
-				name.H(seq.Xd(i).C);
+				name.H(seq.Child(i).Der);
 				names.Add(name);
 			}
 		}
@@ -54,7 +54,7 @@ namespace CloudStorage {
 	/// <summary>The BIT STRING of a keyUsage extension; g holds its bytes.</summary>
 	internal sealed class KeyUsageBitString {
 		public byte[] g = Constants.j;
-		public void H(byte[] value) { g = new Asn1Node(value).n(1); }
+		public void H(byte[] value) { g = new Asn1Node(value).ContentFrom(1); }
 		public byte[] p() {
 			int last = g.Length;
 			while (last > 0 && g[last - 1] == 0) last--;
@@ -117,7 +117,7 @@ namespace CloudStorage {
 			if (value == null || value.Length == 0) return "";
 			Asn1Node seq = new Asn1Node(value);
 			var parts = new List<string>();
-			for (int i = 0; i < seq.Xm(); i++) parts.Add(seq.Xd(i).Xa());
+			for (int i = 0; i < seq.ChildCount(); i++) parts.Add(seq.Child(i).DottedOid());
 			return string.Join(", ", parts.ToArray());
 		}
 		/// <summary>An extendedKeyUsage value from comma-separated OIDs.</summary>

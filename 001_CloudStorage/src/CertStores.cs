@@ -206,12 +206,12 @@ namespace CloudStorage {
 				int e = ascii.IndexOf("-----END PKCS7-----", b, StringComparison.Ordinal);
 				data = Convert.FromBase64String(ascii.Substring(b + 21, e - b - 21).Replace("\r", "").Replace("\n", ""));
 			}
-			Asn1Node signedData = new Asn1Node(data).Xd(1).Xd(0);
+			Asn1Node signedData = new Asn1Node(data).Child(1).Child(0);
 			var pem = new StringBuilder();
-			for (int i = 0; i < signedData.Xm(); i++) {
-				Asn1Node node = signedData.Xd(i);
-				if (node.a() != 0xa0) continue;
-				for (int c = 0; c < node.Xm(); c++) pem.Append(StringUtil2.VY(StringUtil2.b(node.Xd(c).C, "CERTIFICATE")));
+			for (int i = 0; i < signedData.ChildCount(); i++) {
+				Asn1Node node = signedData.Child(i);
+				if (node.Tag() != 0xa0) continue;
+				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.VY(StringUtil2.b(node.Child(c).Der, "CERTIFICATE")));
 			}
 			container.M(StringUtil2.GetBytes(pem.ToString()), "");
 		}

@@ -631,22 +631,22 @@ namespace CloudStorage {
 			byte[] value = this.GetExtension("2.5.29.31");
 			if (value.Length == 0) return urls;
 			Asn1Node root = new Asn1Node(value);
-			root.Xy();
-			for (int index = 0; index < root.Xm(); index++)
+			root.ParseChildren();
+			for (int index = 0; index < root.ChildCount(); index++)
 			{
-				Asn1Node point = root.Xd(index);
-				for (int field = 0; field < point.Xm(); field++)
+				Asn1Node point = root.Child(index);
+				for (int field = 0; field < point.ChildCount(); field++)
 				{
-					Asn1Node node = point.Xd(field);
-					if (node.a() == 160)
+					Asn1Node node = point.Child(field);
+					if (node.Tag() == 160)
 					{
-						Asn1Node name = node.Xd(0);
-						if (name.a() == 160)
+						Asn1Node name = node.Child(0);
+						if (name.Tag() == 160)
 						{
 							Asn1Node fullName = name;
-							for (int nameIndex = 0; nameIndex < fullName.Xm(); nameIndex++)
+							for (int nameIndex = 0; nameIndex < fullName.ChildCount(); nameIndex++)
 							{
-								urls.Add(ByteArrayHelper.pl(fullName.Xd(nameIndex).n(0)));
+								urls.Add(ByteArrayHelper.pl(fullName.Child(nameIndex).ContentFrom(0)));
 							}
 						}
 					}
@@ -661,13 +661,13 @@ namespace CloudStorage {
 			if (value != null && value.Length != 0)
 			{
 				Asn1Node root = new Asn1Node(value);
-				root.Xy();
-				for (int index = 0; index < root.Xm(); index++)
+				root.ParseChildren();
+				for (int index = 0; index < root.ChildCount(); index++)
 				{
-					Asn1Node description = root.Xd(index);
-					string method = description.Xd(0).Xa();
+					Asn1Node description = root.Child(index);
+					string method = description.Child(0).DottedOid();
 					GeneralName location = new GeneralName();
-					location.H(description.Xd(1).C);
+					location.H(description.Child(1).Der);
 					access.Add(method);
 					access.Add(location);
 				}

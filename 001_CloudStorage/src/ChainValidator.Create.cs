@@ -112,11 +112,11 @@ namespace CloudStorage {
 		/// <summary>The curve, private scalar and public point of an EC key's PKCS#8.</summary>
 		private static EcCurve EcParts(PrivateKeyInfo key, out System.Numerics.BigInteger d, out byte[] point) {
 			Asn1Node pkcs8 = new Asn1Node(key.Pkcs8);
-			EcCurve curve = EcCurve.ForOid(pkcs8.Xd(1).Xd(1).Xa());
-			Asn1Node ecKey = new Asn1Node(pkcs8.Xd(2).n(0));
-			d = TlsMath.Num(ecKey.Xd(1).n(0));
+			EcCurve curve = EcCurve.ForOid(pkcs8.Child(1).Child(1).DottedOid());
+			Asn1Node ecKey = new Asn1Node(pkcs8.Child(2).ContentFrom(0));
+			d = TlsMath.Num(ecKey.Child(1).ContentFrom(0));
 			point = null;
-			for (int i = 2; i < ecKey.Xm(); i++) if (ecKey.Xd(i).a() == 0xa1) point = ecKey.Xd(i).Xd(0).n(1);
+			for (int i = 2; i < ecKey.ChildCount(); i++) if (ecKey.Child(i).Tag() == 0xa1) point = ecKey.Child(i).Child(0).ContentFrom(1);
 			if (point == null) point = curve.Encode(curve.Multiply(d, curve.Gx, curve.Gy));
 			return curve;
 		}
@@ -340,16 +340,16 @@ namespace CloudStorage {
 			if (issuer == null || issuer.q() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
 			string text = Encoding.ASCII.GetString(request);
 			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? Qv(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
-			Asn1Node info = new Asn1Node(der).Xd(0);
+			Asn1Node info = new Asn1Node(der).Child(0);
 			var extensions = new List<byte[]>();
-			if (info.Xm() > 3)
-				for (int i = 0; i < info.Xd(3).Xm(); i++) {
-					Asn1Node attribute = info.Xd(3).Xd(i);
-					if (attribute.Xd(0).Xa() != "1.2.840.113549.1.9.14") continue;
-					Asn1Node exts = attribute.Xd(1).Xd(0);
-					for (int e = 0; e < exts.Xm(); e++) extensions.Add(exts.Xd(e).C);
+			if (info.ChildCount() > 3)
+				for (int i = 0; i < info.Child(3).ChildCount(); i++) {
+					Asn1Node attribute = info.Child(3).Child(i);
+					if (attribute.Child(0).DottedOid() != "1.2.840.113549.1.9.14") continue;
+					Asn1Node exts = attribute.Child(1).Child(0);
+					for (int e = 0; e < exts.ChildCount(); e++) extensions.Add(exts.Child(e).Der);
 				}
-			byte[] cert = Certificate(info.Xd(1).C, info.Xd(2).C, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.q(), extensions, signatureAlgorithm);
+			byte[] cert = Certificate(info.Child(1).Der, info.Child(2).Der, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.q(), extensions, signatureAlgorithm);
 			return CertificatePem(cert);
 		}
 
@@ -376,8 +376,8 @@ namespace CloudStorage {
 			case "JWK": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
 				if (rsa == null) throw new ApiException(292, "JWK export needs an RSA key.");
-				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Xd(1).n(1));
-				var json = new StringBuilder("{\"kty\":\"RSA\",\"n\":\"").Append(B64Url(new KeyNumber(spki.Xd(0).n(0)).Bytes())).Append("\",\"e\":\"").Append(B64Url(new KeyNumber(spki.Xd(1).n(0)).Bytes())).Append('"');
+				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Child(1).ContentFrom(1));
+				var json = new StringBuilder("{\"kty\":\"RSA\",\"n\":\"").Append(B64Url(new KeyNumber(spki.Child(0).ContentFrom(0)).Bytes())).Append("\",\"e\":\"").Append(B64Url(new KeyNumber(spki.Child(1).ContentFrom(0)).Bytes())).Append('"');
 				if (key != null && key.Rsa.HasValue) {
 					RSAParameters p = key.Rsa.Value;
 					json.Append(",\"d\":\"").Append(B64Url(p.D)).Append("\",\"p\":\"").Append(B64Url(p.P)).Append("\",\"q\":\"").Append(B64Url(p.Q))
@@ -399,9 +399,9 @@ namespace CloudStorage {
 			case "OPENSSH": case "SSH": case "OPENSSHPUBLICKEY": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
 				if (rsa == null) throw new ApiException(292, "SSH export needs an RSA key.");
-				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Xd(1).n(1));
+				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Child(1).ContentFrom(1));
 				var w = new SshWriter();
-				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Xd(1).n(0)).C()); w.fv(new KeyNumber(spki.Xd(0).n(0)).C());
+				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Child(1).ContentFrom(0)).C()); w.fv(new KeyNumber(spki.Child(0).ContentFrom(0)).C());
 				return StringUtil2.GetBytes("ssh-rsa " + Convert.ToBase64String(w.K()) + (comment.Length > 0 ? " " + comment : ""));
 			}
 			default: throw new ApiException(292, "Unsupported format: " + format);

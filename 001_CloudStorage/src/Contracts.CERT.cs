@@ -141,11 +141,11 @@ namespace CloudStorage {
 			byte[] value = Extension("2.5.29.31");
 			if (value.Length == 0) return urls;
 			Asn1Node root = new Asn1Node(value);
-			for (int i = 0; i < root.Xm(); i++)
-				for (int f = 0; f < root.Xd(i).Xm(); f++) {
-					Asn1Node node = root.Xd(i).Xd(f);
-					if (node.a() != 0xa0 || node.Xd(0).a() != 0xa0) continue;
-					for (int n = 0; n < node.Xd(0).Xm(); n++) if (node.Xd(0).Xd(n).a() == 0x86) urls.Add(Encoding.ASCII.GetString(node.Xd(0).Xd(n).n(0)));
+			for (int i = 0; i < root.ChildCount(); i++)
+				for (int f = 0; f < root.Child(i).ChildCount(); f++) {
+					Asn1Node node = root.Child(i).Child(f);
+					if (node.Tag() != 0xa0 || node.Child(0).Tag() != 0xa0) continue;
+					for (int n = 0; n < node.Child(0).ChildCount(); n++) if (node.Child(0).Child(n).Tag() == 0x86) urls.Add(Encoding.ASCII.GetString(node.Child(0).Child(n).ContentFrom(0)));
 				}
 			return urls;
 		}
@@ -155,10 +155,10 @@ namespace CloudStorage {
 			byte[] value = Extension("1.3.6.1.5.5.7.1.1");
 			if (value.Length == 0) return list;
 			Asn1Node root = new Asn1Node(value);
-			for (int i = 0; i < root.Xm(); i++) {
+			for (int i = 0; i < root.ChildCount(); i++) {
 				var name = new GeneralName();
-				name.H(root.Xd(i).Xd(1).C);
-				list.Add(root.Xd(i).Xd(0).Xa());
+				name.H(root.Child(i).Child(1).Der);
+				list.Add(root.Child(i).Child(0).DottedOid());
 				list.Add(new AccessDescription { W = name.x ?? "" });
 			}
 			return list;

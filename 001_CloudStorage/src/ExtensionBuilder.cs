@@ -16,7 +16,7 @@ namespace CloudStorage {
 
 		public ExtensionBuilder() { }
 		public ExtensionBuilder(byte[] encoded) { data = encoded ?? Constants.j; }
-		private ExtensionBuilder(Asn1Node parsed) { node = parsed; data = parsed.C; }
+		private ExtensionBuilder(Asn1Node parsed) { node = parsed; data = parsed.Der; }
 
 		// ---- writing ----
 		private MemoryStream Current() { return open.Count > 0 ? open.Peek().Value : output; }
@@ -55,12 +55,12 @@ namespace CloudStorage {
 		/// <summary>Parses the encoding given to the ctor.</summary>
 		public void er() { node = new Asn1Node(data); }
 		/// <summary>The child element at index.</summary>
-		public ExtensionBuilder ct(int index) { return new ExtensionBuilder(Node().Xd(index)); }
+		public ExtensionBuilder ct(int index) { return new ExtensionBuilder(Node().Child(index)); }
 		/// <summary>The value of an INTEGER or ENUMERATED element.</summary>
 		public int S() { return (int)Node().Int(); }
 		/// <summary>The whole encoding of the element (tag, length and content).</summary>
-		public byte[] C() { return Node().C; }
+		public byte[] C() { return Node().Der; }
 		/// <summary>A reader over the element's content (the DER wrapped in an OCTET STRING); er parses it.</summary>
-		public ExtensionBuilder U() { return new ExtensionBuilder(Node().n(0)); }
+		public ExtensionBuilder U() { return new ExtensionBuilder(Node().ContentFrom(0)); }
 	}
 }

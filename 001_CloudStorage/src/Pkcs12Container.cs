@@ -30,12 +30,12 @@ namespace CloudStorage {
 			Asn1Node node = new Asn1Node(der);
 			if (pkcs8) {
 				key.Pkcs8 = der;
-				key.Algorithm = node.Xd(1).Xd(0).Xa();
+				key.Algorithm = node.Child(1).Child(0).DottedOid();
 				if (key.Algorithm != "1.2.840.113549.1.1.1") return key;
-				node = new Asn1Node(node.Xd(2).n(0));
+				node = new Asn1Node(node.Child(2).ContentFrom(0));
 			} else key.Algorithm = "1.2.840.113549.1.1.1";
 			Func<int, int, byte[]> part = (i, size) => {
-				byte[] v = new KeyNumber(node.Xd(i).n(0)).Bytes();
+				byte[] v = new KeyNumber(node.Child(i).ContentFrom(0)).Bytes();
 				if (size <= v.Length) return v;
 				byte[] r = new byte[size];
 				Array.Copy(v, 0, r, size - v.Length, v.Length);
@@ -154,26 +154,26 @@ namespace CloudStorage {
 		/// ChainValidator.Pfx writes them; the key goes to the certificate.</summary>
 		private void ParsePfxBags(byte[] data, string password) {
 			byte[] pw = Asn1Node.Concat(Encoding.BigEndianUnicode.GetBytes(password ?? ""), new byte[2]);
-			Asn1Node authSafe = new Asn1Node(new Asn1Node(data).Xd(1).Xd(1).Xd(0).n(0));
+			Asn1Node authSafe = new Asn1Node(new Asn1Node(data).Child(1).Child(1).Child(0).ContentFrom(0));
 			var found = new List<CertEntry>();
 			PrivateKeyInfo key = null;
-			for (int i = 0; i < authSafe.Xm(); i++) {
-				Asn1Node info = authSafe.Xd(i);
-				if (info.Xd(0).Xa() != "1.2.840.113549.1.7.1") continue;
-				Asn1Node bags = new Asn1Node(info.Xd(1).Xd(0).n(0));
-				for (int b = 0; b < bags.Xm(); b++) {
-					Asn1Node bag = bags.Xd(b);
-					string type = bag.Xd(0).Xa();
-					if (type == "1.2.840.113549.1.12.10.1.3") found.Add(new CertEntry(bag.Xd(1).Xd(0).Xd(1).Xd(0).n(0)));
+			for (int i = 0; i < authSafe.ChildCount(); i++) {
+				Asn1Node info = authSafe.Child(i);
+				if (info.Child(0).DottedOid() != "1.2.840.113549.1.7.1") continue;
+				Asn1Node bags = new Asn1Node(info.Child(1).Child(0).ContentFrom(0));
+				for (int b = 0; b < bags.ChildCount(); b++) {
+					Asn1Node bag = bags.Child(b);
+					string type = bag.Child(0).DottedOid();
+					if (type == "1.2.840.113549.1.12.10.1.3") found.Add(new CertEntry(bag.Child(1).Child(0).Child(1).Child(0).ContentFrom(0)));
 					else if (type == "1.2.840.113549.1.12.10.1.2") {
-						Asn1Node shrouded = bag.Xd(1).Xd(0), alg = shrouded.Xd(0);
-						if (alg.Xd(0).Xa() != "1.2.840.113549.1.12.1.3") throw new ApiException(271, "Unsupported PFX key encryption.");
-						byte[] salt = alg.Xd(1).Xd(0).n(0);
-						int iterations = (int)alg.Xd(1).Xd(1).Int();
+						Asn1Node shrouded = bag.Child(1).Child(0), alg = shrouded.Child(0);
+						if (alg.Child(0).DottedOid() != "1.2.840.113549.1.12.1.3") throw new ApiException(271, "Unsupported PFX key encryption.");
+						byte[] salt = alg.Child(1).Child(0).ContentFrom(0);
+						int iterations = (int)alg.Child(1).Child(1).Int();
 						using (var des = TripleDES.Create()) {
 							des.Mode = CipherMode.CBC; des.Padding = PaddingMode.PKCS7;
 							using (ICryptoTransform t = des.CreateDecryptor(ChainValidator.Pkcs12Kdf(1, pw, salt, iterations, 24), ChainValidator.Pkcs12Kdf(2, pw, salt, iterations, 8))) {
-								byte[] encrypted = shrouded.Xd(1).n(0);
+								byte[] encrypted = shrouded.Child(1).ContentFrom(0);
 								try { key = PrivateKeyInfo.Parse(t.TransformFinalBlock(encrypted, 0, encrypted.Length), true); }
 								catch (CryptographicException) { throw new ApiException(271, "Invalid PFX password."); }
 							}

@@ -34,25 +34,25 @@ namespace CloudStorage {
 		public abstract int KeyBits();
 
 		public static PublicKeyInfo FromSpki(Asn1Node spki) {
-			Asn1Node alg = spki.Xd(0);
-			string oid = alg.Xd(0).Xa();
-			byte[] bits = spki.Xd(1).n(1);
+			Asn1Node alg = spki.Child(0);
+			string oid = alg.Child(0).DottedOid();
+			byte[] bits = spki.Child(1).ContentFrom(1);
 			PublicKeyInfo key;
 			if (oid == "1.2.840.113549.1.1.1") {
 				Asn1Node rsa = new Asn1Node(bits);
-				key = new RsaPublicKey(new KeyNumber(rsa.Xd(0).n(0)), new KeyNumber(rsa.Xd(1).n(0)));
+				key = new RsaPublicKey(new KeyNumber(rsa.Child(0).ContentFrom(0)), new KeyNumber(rsa.Child(1).ContentFrom(0)));
 			} else if (oid == "1.2.840.10040.4.1") {
-				Asn1Node p = alg.Xd(1);
-				key = new DsaPublicKey(new DsaParameterSet(new KeyNumber(p.Xd(0).n(0)), new KeyNumber(p.Xd(1).n(0)), new KeyNumber(p.Xd(2).n(0))),
-					new KeyNumber(new Asn1Node(bits).n(0)));
+				Asn1Node p = alg.Child(1);
+				key = new DsaPublicKey(new DsaParameterSet(new KeyNumber(p.Child(0).ContentFrom(0)), new KeyNumber(p.Child(1).ContentFrom(0)), new KeyNumber(p.Child(2).ContentFrom(0))),
+					new KeyNumber(new Asn1Node(bits).ContentFrom(0)));
 			} else if (oid == "1.2.840.10045.2.1") {
-				key = new EcPublicKey(alg.Xd(1).Xa(), bits);
+				key = new EcPublicKey(alg.Child(1).DottedOid(), bits);
 			} else if (oid == "1.3.101.112" || oid == "1.3.101.113") {
 				key = new EdPublicKey(oid == "1.3.101.112" ? 3 : 4, bits);
 			} else {
 				key = new OtherPublicKey(bits.Length * 8);
 			}
-			key.Encoded = spki.C;
+			key.Encoded = spki.Der;
 			return key;
 		}
 	}

@@ -26,20 +26,20 @@ namespace CloudStorage {
 				data = Convert.FromBase64String(text.Substring(b + 24, end - b - 24).Replace("\r", "").Replace("\n", ""));
 			}
 			Asn1Node crl = new Asn1Node(data);
-			Asn1Node tbs = crl.Xd(0);
-			m = tbs.C;
-			g = crl.Xd(1).Xd(0).Xa();
-			v = crl.Xd(2).n(1);
-			int i = tbs.Xd(0).a() == 2 ? 1 : 0;
+			Asn1Node tbs = crl.Child(0);
+			m = tbs.Der;
+			g = crl.Child(1).Child(0).DottedOid();
+			v = crl.Child(2).ContentFrom(1);
+			int i = tbs.Child(0).Tag() == 2 ? 1 : 0;
 			i++; // signature algorithm
-			e = ChainValidator.eG(CertEntry.NameText(tbs.Xd(i++), true));
+			e = ChainValidator.eG(CertEntry.NameText(tbs.Child(i++), true));
 			i++; // thisUpdate
-			if (i < tbs.Xm() && (tbs.Xd(i).a() == 0x17 || tbs.Xd(i).a() == 0x18)) i++;
-			if (i < tbs.Xm() && tbs.Xd(i).a() == 0x30) {
-				Asn1Node revoked = tbs.Xd(i);
-				for (int r = 0; r < revoked.Xm(); r++) {
-					fnj.Add(revoked.Xd(r).Xd(0).n(0));
-					p.Add(revoked.Xd(r).Xd(1).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")));
+			if (i < tbs.ChildCount() && (tbs.Child(i).Tag() == 0x17 || tbs.Child(i).Tag() == 0x18)) i++;
+			if (i < tbs.ChildCount() && tbs.Child(i).Tag() == 0x30) {
+				Asn1Node revoked = tbs.Child(i);
+				for (int r = 0; r < revoked.ChildCount(); r++) {
+					fnj.Add(revoked.Child(r).Child(0).ContentFrom(0));
+					p.Add(revoked.Child(r).Child(1).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")));
 				}
 			}
 		}
@@ -62,7 +62,7 @@ namespace CloudStorage {
 
 		/// <summary>The encoded OCSPRequest.</summary>
 		public byte[] H() {
-			byte[] keyBits = new Asn1Node(issuer.PublicKey().Encoded).Xd(1).n(1);
+			byte[] keyBits = new Asn1Node(issuer.PublicKey().Encoded).Child(1).ContentFrom(1);
 			byte[] certId = Asn1Node.Sequence(
 				Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }),
 				Asn1Node.Encode(4, StringUtil2.p(7, certificate.IssuerDer())),
@@ -74,19 +74,19 @@ namespace CloudStorage {
 		/// <summary>Parses an OCSPResponse.</summary>
 		public void M(byte[] data) {
 			Asn1Node resp = new Asn1Node(data);
-			long status = resp.Xd(0).Int();
+			long status = resp.Child(0).Int();
 			if (status != 0) throw new ApiException(280, "OCSP server returned an error status: " + status);
-			Asn1Node basic = new Asn1Node(resp.Xd(1).Xd(0).Xd(1).n(0));
-			Asn1Node tbs = basic.Xd(0);
-			int i = tbs.Xd(0).a() == 0xa0 ? 1 : 0;
-			Asn1Node list = tbs.Xd(i + 2);
+			Asn1Node basic = new Asn1Node(resp.Child(1).Child(0).Child(1).ContentFrom(0));
+			Asn1Node tbs = basic.Child(0);
+			int i = tbs.Child(0).Tag() == 0xa0 ? 1 : 0;
+			Asn1Node list = tbs.Child(i + 2);
 			responses.Clear();
-			for (int r = 0; r < list.Xm(); r++) {
-				Asn1Node status2 = list.Xd(r).Xd(1);
-				var single = new OcspSingleResponse { m = status2.a() & 0x1f };
+			for (int r = 0; r < list.ChildCount(); r++) {
+				Asn1Node status2 = list.Child(r).Child(1);
+				var single = new OcspSingleResponse { m = status2.Tag() & 0x1f };
 				if (single.m == 1) {
-					single.K = status2.Xd(0).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));
-					if (status2.Xm() > 1) single.p = (int)new Asn1Node(status2.Xd(1).n(0)).Int();
+					single.K = status2.Child(0).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));
+					if (status2.ChildCount() > 1) single.p = (int)new Asn1Node(status2.Child(1).ContentFrom(0)).Int();
 				}
 				responses.Add(single);
 			}
@@ -155,7 +155,7 @@ namespace CloudStorage {
 			byte[] bc = Extension(c, "2.5.29.19");
 			if (bc.Length == 0) return c.o() != "3";
 			Asn1Node seq = new Asn1Node(bc);
-			return seq.Xm() > 0 && seq.Xd(0).a() == 1 && seq.Xd(0).n(0)[0] != 0;
+			return seq.ChildCount() > 0 && seq.Child(0).Tag() == 1 && seq.Child(0).ContentFrom(0)[0] != 0;
 		}
 		/// <summary>True when issuer's key verifies the certificate's signature.</summary>
 		public static bool Verifies(CertEntry certificate, CertEntry issuer) {

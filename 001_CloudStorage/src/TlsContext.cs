@@ -248,8 +248,8 @@ namespace CloudStorage {
 		}
 		/// <summary>The private scalar of an EC key (PKCS#8 wrapping an ECPrivateKey).</summary>
 		public static BigInteger EcScalar(PrivateKeyInfo key) {
-			Asn1Node ecKey = new Asn1Node(new Asn1Node(key.Pkcs8).Xd(2).n(0));
-			return TlsMath.Num(ecKey.Xd(1).n(0));
+			Asn1Node ecKey = new Asn1Node(new Asn1Node(key.Pkcs8).Child(2).ContentFrom(0));
+			return TlsMath.Num(ecKey.Child(1).ContentFrom(0));
 		}
 
 		// ---- RSA key transport ----

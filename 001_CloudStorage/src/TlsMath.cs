@@ -163,7 +163,7 @@ namespace CloudStorage {
 		/// <summary>Verifies a DER ECDSA signature (SEQUENCE { r, s }) over a hash with the public point.</summary>
 		public bool Verify(byte[] hash, byte[] derSignature, BigInteger[] publicPoint) {
 			Asn1Node sig = new Asn1Node(derSignature);
-			BigInteger r = TlsMath.Num(sig.Xd(0).n(0)), s = TlsMath.Num(sig.Xd(1).n(0));
+			BigInteger r = TlsMath.Num(sig.Child(0).ContentFrom(0)), s = TlsMath.Num(sig.Child(1).ContentFrom(0));
 			if (r <= 0 || r >= N || s <= 0 || s >= N) return false;
 			BigInteger w = TlsMath.Inverse(s, N), e = HashToInt(hash);
 			BigInteger[] pt = Sum(Multiply(e * w % N, Gx, Gy), Multiply(r * w % N, publicPoint[0], publicPoint[1]));
