@@ -85,10 +85,10 @@ namespace CloudStorage {
 		public void q(long length, ByteBuffer data, string tempPath) {
 			Stream source;
 			if (!string.IsNullOrEmpty(tempPath)) source = File.OpenRead(tempPath);
-			else if (uploadStream != null) source = uploadStream.H;
+			else if (uploadStream != null) source = uploadStream.BaseStream;
 			else if (localFile.GetLength() > 0) source = File.OpenRead(localFile.GetText());
 			else source = new MemoryStream(data.ToArray());
-			bool owned = source != (uploadStream == null ? null : uploadStream.H);
+			bool owned = source != (uploadStream == null ? null : uploadStream.BaseStream);
 			try {
 				int chunk = GetFragmentSize() > 0 ? GetFragmentSize() : ChunkSize;
 				int count = (int)((length + chunk - 1) / chunk);

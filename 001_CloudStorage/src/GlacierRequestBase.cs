@@ -140,7 +140,7 @@ namespace CloudStorage {
 					: CopyOf(SHA256.Create().ComputeHash(aes.Key), 16);
 				if (encrypt) {
 					byte[] plain;
-					if (stream != null) { MemoryStream m = new MemoryStream(); stream.H.CopyTo(m); plain = m.ToArray(); }
+					if (stream != null) { MemoryStream m = new MemoryStream(); stream.BaseStream.CopyTo(m); plain = m.ToArray(); }
 					else if (localFile.GetLength() > 0) plain = File.ReadAllBytes(localFile.GetText());
 					else plain = data.ToArray();
 					using (ICryptoTransform t = aes.CreateEncryptor()) File.WriteAllBytes(path, t.TransformFinalBlock(plain, 0, plain.Length));
@@ -153,7 +153,7 @@ namespace CloudStorage {
 						throw new ServiceException(2802, "Error decrypting object.");
 					}
 					data.Set(plain);
-					if (downloadStream != null) downloadStream.H.Write(plain, 0, plain.Length);
+					if (downloadStream != null) downloadStream.BaseStream.Write(plain, 0, plain.Length);
 					else if (localFile.GetLength() > 0) File.WriteAllBytes(localFile.GetText(), plain);
 				}
 			}

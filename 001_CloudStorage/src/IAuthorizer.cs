@@ -196,7 +196,7 @@ namespace CloudStorage {
 			byte[] buffer = new byte[bufferSize];
 			using (Stream s = req.GetRequestStream()) {
 				int n;
-				while (!aborted && (n = uploadStream.AN(buffer, 0, buffer.Length)) > 0) {
+				while (!aborted && (n = uploadStream.Read(buffer, 0, buffer.Length)) > 0) {
 					s.Write(buffer, 0, n);
 					OnTransfer("upload", n, buffer, 0, false);
 				}
@@ -215,7 +215,7 @@ namespace CloudStorage {
 			Stream target = null;
 			bool ownsTarget = false;
 			if (success && downloadMode) {
-				if (downloadStream != null) target = downloadStream.H;
+				if (downloadStream != null) target = downloadStream.BaseStream;
 				else if (localFile.GetLength() > 0) { target = File.Create(localFile.GetText()); ownsTarget = true; }
 			}
 			MemoryStream memory = new MemoryStream();

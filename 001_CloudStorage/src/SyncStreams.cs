@@ -16,9 +16,9 @@ namespace CloudStorage {
 	internal sealed class ByteCollector : Stream2 {
 		public ByteCollector() : base(new MemoryStream()) { }
 		/// <summary>The bytes written.</summary>
-		public byte[] Y() { return ((MemoryStream)H).ToArray(); }
+		public byte[] Y() { return ((MemoryStream)BaseStream).ToArray(); }
 		/// <summary>Starts over, empty.</summary>
-		public void M() { ((MemoryStream)H).SetLength(0); }
+		public void M() { ((MemoryStream)BaseStream).SetLength(0); }
 	}
 
 	/// <summary>A local file to read.</summary>
@@ -32,19 +32,19 @@ namespace CloudStorage {
 	}
 
 	internal sealed class BufferedInput : Stream2 {
-		public BufferedInput(Stream2 inner) : base(new BufferedStream(inner.H)) { }
+		public BufferedInput(Stream2 inner) : base(new BufferedStream(inner.BaseStream)) { }
 	}
 
 	internal sealed class BufferedOutput : Stream2 {
-		public BufferedOutput(Stream2 inner) : base(new BufferedStream(inner.H)) { }
+		public BufferedOutput(Stream2 inner) : base(new BufferedStream(inner.BaseStream)) { }
 	}
 
 	/// <summary>An encoded file to decode, counting the bytes read.</summary>
 	internal sealed class HeaderReader : Stream2 {
 		private int read;
 		public HeaderReader(string path) : base(new BufferedStream(File.OpenRead(path))) { }
-		public override int AN(byte[] buffer, int offset, int count) { int n = base.AN(buffer, offset, count); if (n > 0) read += n; return n; }
-		public override int OB() { int b = base.OB(); if (b >= 0) read++; return b; }
+		public override int Read(byte[] buffer, int offset, int count) { int n = base.Read(buffer, offset, count); if (n > 0) read += n; return n; }
+		public override int ReadByte() { int b = base.ReadByte(); if (b >= 0) read++; return b; }
 		/// <summary>The bytes read so far.</summary>
 		public int W() { return read; }
 	}
@@ -59,9 +59,9 @@ namespace CloudStorage {
 			if (!overwrite && File.Exists(path)) throw new ServiceException(8, "File \"" + path + "\" exists and Overwrite is set to false.");
 			return new BufferedStream(File.Create(path));
 		}
-		public override void Aw(byte[] buffer, int offset, int count) {
+		public override void Write(byte[] buffer, int offset, int count) {
 			if (limit > 0 && written + count > limit) throw new ServiceException(18, "The output exceeds the file size limit.");
-			base.Aw(buffer, offset, count);
+			base.Write(buffer, offset, count);
 			written += count;
 		}
 		/// <summary>The bytes written so far.</summary>

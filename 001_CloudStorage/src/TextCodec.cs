@@ -392,7 +392,7 @@ namespace CloudStorage
         string ReadHeaderChunk(int start, int length)
         {
             ArrayUtil.C(readBuffer, start, readBuffer, 0, length);
-            int read = input.AN(readBuffer, length, 63 - length);
+            int read = input.Read(readBuffer, length, 63 - length);
             if (read == -1)
             {
                 read = 0;
@@ -522,7 +522,7 @@ namespace CloudStorage
             {
                 if (ownsInput && input != null)
                 {
-                    input.OP();
+                    input.Close();
                 }
             }
             catch (System.IO.IOException) { }
@@ -531,7 +531,7 @@ namespace CloudStorage
             {
                 if (ownsOutput && output != null)
                 {
-                    output.OP();
+                    output.Close();
                 }
             }
             catch (System.IO.IOException) { }
@@ -610,7 +610,7 @@ namespace CloudStorage
                         {
                             try
                             {
-                                inputAvailable = input.OL();
+                                inputAvailable = input.Available();
                             }
                             catch (System.Exception)
                             {
@@ -709,7 +709,7 @@ namespace CloudStorage
                         {
                             try
                             {
-                                inputAvailable = input.OL();
+                                inputAvailable = input.Available();
                             }
                             catch (System.Exception)
                             {
@@ -812,7 +812,7 @@ namespace CloudStorage
             }
             try
             {
-                int percent = ((inputAvailable - input.OL()) * 100 / inputAvailable);
+                int percent = ((inputAvailable - input.Available()) * 100 / inputAvailable);
                 while (percent >= progressStep * progressCount)
                 {
                     FireProgress(progressStep * progressCount);
@@ -1402,7 +1402,7 @@ namespace CloudStorage
 
             while (true)
             {
-                read = source.Os(group);
+                read = source.ReadFully(group);
                 if (source == input && target == output)
                 {
                     UpdateProgress();
@@ -1413,25 +1413,25 @@ namespace CloudStorage
                     case -1:
                         return;
                     case 1:
-                        target.OO(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
-                        target.OO(Base64Char((group[0] << 4) & 0x30, urlSafe));
+                        target.Write(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
+                        target.Write(Base64Char((group[0] << 4) & 0x30, urlSafe));
                         if (padding && !urlSafe)
                         {
-                            target.OO('=');
-                            target.OO('=');
+                            target.Write('=');
+                            target.Write('=');
                         }
                         break;
                     case 2:
-                        target.OO(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
-                        target.OO(Base64Char(((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0x0f), urlSafe));
-                        target.OO(Base64Char((group[1] << 2) & 0x3c, urlSafe));
-                        if (padding && !urlSafe) target.OO('=');
+                        target.Write(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
+                        target.Write(Base64Char(((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0x0f), urlSafe));
+                        target.Write(Base64Char((group[1] << 2) & 0x3c, urlSafe));
+                        if (padding && !urlSafe) target.Write('=');
                         break;
                     case 3:
-                        target.OO(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
-                        target.OO(Base64Char(((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0x0f), urlSafe));
-                        target.OO(Base64Char(((group[1] << 2) & 0x3c) + ((group[2] >> 6) & 0x03), urlSafe));
-                        target.OO(Base64Char(group[2] & 0x3f, urlSafe));
+                        target.Write(Base64Char((group[0] >> 2) & 0x3f, urlSafe));
+                        target.Write(Base64Char(((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0x0f), urlSafe));
+                        target.Write(Base64Char(((group[1] << 2) & 0x3c) + ((group[2] >> 6) & 0x03), urlSafe));
+                        target.Write(Base64Char(group[2] & 0x3f, urlSafe));
                         break;
                 }
                 if (lineBreaks && urlSafe == false)
@@ -1439,8 +1439,8 @@ namespace CloudStorage
                     column += 4;
                     if (column == lineLength)
                     {
-                        target.OO(StringUtil.pke);
-                        target.OO(StringUtil.f);
+                        target.Write(StringUtil.pke);
+                        target.Write(StringUtil.f);
                         column = 0;
                     }
                 }
@@ -1475,7 +1475,7 @@ namespace CloudStorage
                     if (bufferPos >= bufferLength)
                     {
                         bufferPos = 0;
-                        bufferLength = source.Os(buffer);
+                        bufferLength = source.ReadFully(buffer);
                     }
 
                     if (source == input && target == output)
@@ -1521,16 +1521,16 @@ namespace CloudStorage
                 switch (count)
                 {
                     case 1:
-                        target.OO(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+                        target.Write(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
                         break;
                     case 2:
-                        target.OO(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
-                        target.OO(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
+                        target.Write(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+                        target.Write(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
                         break;
                     case 3:
-                        target.OO(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
-                        target.OO(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
-                        target.OO(((quad[2] << 6) | quad[3]) & 0xff);
+                        target.Write(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+                        target.Write(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
+                        target.Write(((quad[2] << 6) | quad[3]) & 0xff);
                         break;
                 }
 
@@ -1548,7 +1548,7 @@ namespace CloudStorage
 
             while (true)
             {
-                read = input.Os(group);
+                read = input.ReadFully(group);
                 UpdateProgress();
 
                 if (read == -1) break;
@@ -1556,54 +1556,54 @@ namespace CloudStorage
                 switch (read)
                 {
                     case 1:
-                        output.OO(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[0] << 2) & 28) + offset]);
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
+                        output.Write(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] << 2) & 28) + offset]);
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
                         break;
                     case 2:
-                        output.OO(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
-                        output.OO(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[1] << 4) & 16) + offset]);
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
+                        output.Write(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
+                        output.Write(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[1] << 4) & 16) + offset]);
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
                         break;
                     case 3:
-                        output.OO(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
-                        output.OO(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
-                        output.OO(base32EncodeTable[((group[2] << 1) & 30) + offset]);
-                        output.OO('=');
-                        output.OO('=');
-                        output.OO('=');
+                        output.Write(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
+                        output.Write(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
+                        output.Write(base32EncodeTable[((group[2] << 1) & 30) + offset]);
+                        output.Write('=');
+                        output.Write('=');
+                        output.Write('=');
                         break;
                     case 4:
-                        output.OO(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
-                        output.OO(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
-                        output.OO(base32EncodeTable[((group[2] << 1) & 30) + ((group[3] >> 7) & 1) + offset]);
-                        output.OO(base32EncodeTable[((group[3] >> 2) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[3] << 3) & 24) + offset]);
-                        output.OO('=');
+                        output.Write(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
+                        output.Write(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
+                        output.Write(base32EncodeTable[((group[2] << 1) & 30) + ((group[3] >> 7) & 1) + offset]);
+                        output.Write(base32EncodeTable[((group[3] >> 2) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[3] << 3) & 24) + offset]);
+                        output.Write('=');
                         break;
                     case 5:
-                        output.OO(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
-                        output.OO(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
-                        output.OO(base32EncodeTable[((group[2] << 1) & 30) + ((group[3] >> 7) & 1) + offset]);
-                        output.OO(base32EncodeTable[((group[3] >> 2) & 31) + offset]);
-                        output.OO(base32EncodeTable[((group[3] << 3) & 24) + ((group[4] >> 5) & 7) + offset]);
-                        output.OO(base32EncodeTable[((group[4] >> 0) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] >> 3) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[0] << 2) & 28) + ((group[1] >> 6) & 3) + offset]);
+                        output.Write(base32EncodeTable[((group[1] >> 1) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[1] << 4) & 16) + ((group[2] >> 4) & 15) + offset]);
+                        output.Write(base32EncodeTable[((group[2] << 1) & 30) + ((group[3] >> 7) & 1) + offset]);
+                        output.Write(base32EncodeTable[((group[3] >> 2) & 31) + offset]);
+                        output.Write(base32EncodeTable[((group[3] << 3) & 24) + ((group[4] >> 5) & 7) + offset]);
+                        output.Write(base32EncodeTable[((group[4] >> 0) & 31) + offset]);
                         break;
                 }
             }
@@ -1628,7 +1628,7 @@ namespace CloudStorage
                     if (bufferPos >= bufferLength)
                     {
                         bufferPos = 0;
-                        bufferLength = input.Os(buffer);
+                        bufferLength = input.ReadFully(buffer);
                     }
                     UpdateProgress();
 
@@ -1651,29 +1651,29 @@ namespace CloudStorage
                 switch (count)
                 {
                     case 2:
-                        output.OO(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+                        output.Write(((group[0] << 3) | (group[1] >> 2)) & 0xff);
                         break;
                     case 4:
-                        output.OO(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-                        output.OO(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+                        output.Write(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+                        output.Write(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
                         break;
                     case 5:
-                        output.OO(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-                        output.OO(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-                        output.OO(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+                        output.Write(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+                        output.Write(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+                        output.Write(((group[3] << 4) | (group[4] >> 1)) & 0xff);
                         break;
                     case 7:
-                        output.OO(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-                        output.OO(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-                        output.OO(((group[3] << 4) | (group[4] >> 1)) & 0xff);
-                        output.OO(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
+                        output.Write(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+                        output.Write(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+                        output.Write(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+                        output.Write(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
                         break;
                     case 8:
-                        output.OO(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-                        output.OO(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-                        output.OO(((group[3] << 4) | (group[4] >> 1)) & 0xff);
-                        output.OO(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
-                        output.OO(((group[6] << 5) | group[7]) & 0xff);
+                        output.Write(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+                        output.Write(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+                        output.Write(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+                        output.Write(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
+                        output.Write(((group[6] << 5) | group[7]) & 0xff);
                         break;
                 }
             }
@@ -1726,7 +1726,7 @@ namespace CloudStorage
             escape = new byte[3];
             escape[0] = (byte)'%';
 
-            while ((read = input.AN(buffer, 0, buffer.Length)) > 0)
+            while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 for (int j = 0; j < read; j++)
                 {
@@ -1735,11 +1735,11 @@ namespace CloudStorage
                     {
                         escape[1] = (byte)hex[(b >> 4) & 0x0f];
                         escape[2] = (byte)hex[b & 0x0f];
-                        output.Aw(escape, 0, 3);
+                        output.Write(escape, 0, 3);
                     }
                     else
                     {
-                        output.OO(b);
+                        output.Write(b);
                     }
                 }
                 UpdateProgress();
@@ -1751,7 +1751,7 @@ namespace CloudStorage
             ByteComparer collector = new ByteComparer();
             byte[] buffer = new byte[1000];
             int read;
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
@@ -1775,7 +1775,7 @@ namespace CloudStorage
                 {
                     value = ' ';
                 }
-                output.OO(value);
+                output.Write(value);
             }
         }
 
@@ -1784,12 +1784,12 @@ namespace CloudStorage
             ByteComparer collector = new ByteComparer();
             byte[] buffer = new byte[1000];
             int read;
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.OO(ByteArrayHelper.eJ(ByteArrayHelper.pl(collector.r()), "ISO-2022-JP"));
+            output.Write(ByteArrayHelper.eJ(ByteArrayHelper.pl(collector.r()), "ISO-2022-JP"));
         }
 
         internal void DecodeJis()
@@ -1797,20 +1797,20 @@ namespace CloudStorage
             ByteComparer collector = new ByteComparer();
             byte[] buffer = new byte[1000];
             int read;
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.OO(ByteArrayHelper.pM(ByteArrayHelper.eI(collector.r(), "ISO-2022-JP")));
+            output.Write(ByteArrayHelper.pM(ByteArrayHelper.eI(collector.r(), "ISO-2022-JP")));
         }
 
         internal void EncodeUu()
         {
-            output.OO(ByteArrayHelper.pM("begin " + fileMode + " " + fileName + "\r\n"));
+            output.Write(ByteArrayHelper.pM("begin " + fileMode + " " + fileName + "\r\n"));
             int read;
 
-            while ((read = input.AN(readBuffer, 0, 45)) != -1)
+            while ((read = input.Read(readBuffer, 0, 45)) != -1)
             {
                 UpdateProgress();
                 // fill out partial groups on the end
@@ -1833,10 +1833,10 @@ namespace CloudStorage
                 }
                 writeBuffer[writeIndex++] = 0x0d;
                 writeBuffer[writeIndex++] = 0x0a;
-                output.Aw(writeBuffer, 0, writeIndex);
+                output.Write(writeBuffer, 0, writeIndex);
             }
 
-            output.OO(ByteArrayHelper.pM("`\r\nend\r\n"));
+            output.Write(ByteArrayHelper.pM("`\r\nend\r\n"));
         }
 
         internal void DecodeUu()
@@ -1881,7 +1881,7 @@ namespace CloudStorage
                         writeBuffer[writeIndex++] = (byte)((c3 << 6) + c4);
                     }
 
-                    output.Aw(writeBuffer, 0, length);
+                    output.Write(writeBuffer, 0, length);
                     // eliminate CR/LF/CRLF
                     if (readBuffer[blockPosition] == 10)
                     {
@@ -1898,7 +1898,7 @@ namespace CloudStorage
                         ArrayUtil.C(readBuffer, blockPosition, readBuffer, 0, 63 - blockPosition);
                     }
 
-                    int read = input.AN(readBuffer, 63 - blockPosition, blockPosition);
+                    int read = input.Read(readBuffer, 63 - blockPosition, blockPosition);
                     UpdateProgress();
                     if (read <= 0)
                     {
@@ -1962,14 +1962,14 @@ namespace CloudStorage
 
             writeBuffer[length++] = 0x0d;
             writeBuffer[length++] = 0x0a;
-            output.Aw(writeBuffer, 0, length);
+            output.Write(writeBuffer, 0, length);
 
             writeBuffer = next;            // switch buffers
         }
 
         internal void EncodeQuotedPrintable()
         {
-            int c = input.OB();
+            int c = input.ReadByte();
             int next = 0x0a;
 
             writeIndex = 0;
@@ -1978,11 +1978,11 @@ namespace CloudStorage
             {
                 if (c == 0x0d)
                 {
-                    if ((next = input.OB()) == 0x0a)
+                    if ((next = input.ReadByte()) == 0x0a)
                     {
                         UpdateProgress();
                         FlushQuotedPrintableLine();
-                        c = input.OB();
+                        c = input.ReadByte();
                         UpdateProgress();
                         continue;   // without using original c
                     }
@@ -2005,7 +2005,7 @@ namespace CloudStorage
                 }
                 if (next == 0x0a)
                 {
-                    c = input.OB();
+                    c = input.ReadByte();
                 }
                 else
                 {
@@ -2017,7 +2017,7 @@ namespace CloudStorage
             }
 
             if (writeIndex > 0) {
-                output.Aw(writeBuffer, 0, writeIndex);
+                output.Write(writeBuffer, 0, writeIndex);
             }
         }
 
@@ -2031,17 +2031,17 @@ namespace CloudStorage
             int c;
             byte[] hex = new byte[2];
 
-            while ((c = input.OB()) != -1)
+            while ((c = input.ReadByte()) != -1)
             {
                 UpdateProgress();
                 if (c == (byte)'=')
                 {
                     int next = 0;
-                    if ((next = input.OB()) == -1) return;
+                    if ((next = input.ReadByte()) == -1) return;
                     UpdateProgress();
                     if (next == (byte)'=')
                     {
-                        int read = input.Os(hex);
+                        int read = input.ReadFully(hex);
                         UpdateProgress();
                         try
                         {
@@ -2051,7 +2051,7 @@ namespace CloudStorage
                             }
                             if (hex[0] == 0x0d && hex[1] == 0x0a)
                             {
-                                if ((next = input.OB()) == -1) {
+                                if ((next = input.ReadByte()) == -1) {
                                     throw new ServiceException(1, "Protocol error.");
                                 }
                                 UpdateProgress();
@@ -2065,9 +2065,9 @@ namespace CloudStorage
                         {
                             if (lenient && ex.g() == 1)
                             {
-                                output.OO(c);
-                                output.OO(next);
-                                output.Aw(hex, 0, read);
+                                output.Write(c);
+                                output.Write(next);
+                                output.Write(hex, 0, read);
                                 continue;
                             }
                             throw ex;
@@ -2075,12 +2075,12 @@ namespace CloudStorage
                     }
 
                     hex[0] = (byte)next;
-                    if ((next = input.OB()) == -1)
+                    if ((next = input.ReadByte()) == -1)
                     {
                         if (lenient)
                         {
-                            output.OO(ByteArrayHelper.pY("="));
-                            output.Aw(hex, 0, 1);
+                            output.Write(ByteArrayHelper.pY("="));
+                            output.Write(hex, 0, 1);
                             return;
                         }
                         throw new ServiceException(1, "Protocol error.");
@@ -2099,14 +2099,14 @@ namespace CloudStorage
                     {
                         int value = (byte)((hex[0] - (hex[0] > 0x60 ? 0x57 : (hex[0] > 0x40 ? 0x37 : 0x30))) << 4) & 0xf0;
                         value |= (byte)((hex[1] - (hex[1] > 0x60 ? 0x57 : (hex[1] > 0x40 ? 0x37 : 0x30))) & 0x0f);
-                        output.OO(value);
+                        output.Write(value);
                     }
                     else
                     {
                         if (lenient)
                         {
-                            output.OO(ByteArrayHelper.pY("="));
-                            output.OO(hex);
+                            output.Write(ByteArrayHelper.pY("="));
+                            output.Write(hex);
                         }
                         else {
                             throw new ServiceException(1, "Protocol error.");
@@ -2115,7 +2115,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    output.OO(c);
+                    output.Write(c);
                 }
             }
         }
@@ -2125,16 +2125,16 @@ namespace CloudStorage
             try
             {
                 var hash = HashFactory.W(algorithm);
-                byte[] digest = hash.ComputeHash(input.H);
+                byte[] digest = hash.ComputeHash(input.BaseStream);
 
                 if (encodeHash)
                 {
                     byte[] hex = ToHex(digest, upperCaseHex);
-                    output.Aw(hex, 0, hex.Length);
+                    output.Write(hex, 0, hex.Length);
                 }
                 else
                 {
-                    output.Aw(digest, 0, digest.Length);
+                    output.Write(digest, 0, digest.Length);
                 }
             }
             catch (System.Exception ex)
@@ -2155,11 +2155,11 @@ namespace CloudStorage
                 byte[] buffer = new byte[4096];
                 byte[] hexBuffer = new byte[buffer.Length * 2];
                 int read = 0;
-                while ((read = input.AN(buffer, 0, buffer.Length)) > 0)
+                while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
                 {
                     UpdateProgress();
                     read = WriteHex(buffer, 0, hexBuffer, 0, read, upperCaseHex);
-                    output.Aw(hexBuffer, 0, read);
+                    output.Write(hexBuffer, 0, read);
                 }
             }
             catch (System.Exception ex)
@@ -2227,7 +2227,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    collector.OP();
+                    collector.Close();
                 }
                 catch (System.IO.IOException) { }
             }
@@ -2240,7 +2240,7 @@ namespace CloudStorage
                 int read = 0;
                 byte[] buffer = new byte[4096];
                 byte[] decoded = new byte[buffer.Length / 2];
-                while ((read = source.Os(buffer)) > 0)
+                while ((read = source.ReadFully(buffer)) > 0)
                 {
                     if ((read % 2) != 0)
                     {
@@ -2251,7 +2251,7 @@ namespace CloudStorage
                         codec.UpdateProgress();
                     }
                     int length = HexToBytes(buffer, 0, decoded, 0, read);
-                    target.Aw(decoded, 0, length);
+                    target.Write(decoded, 0, length);
                 }
             }
             catch (System.Exception ex)
@@ -2287,7 +2287,7 @@ namespace CloudStorage
             byte[] buffer = new byte[1000];
             int read;
 
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
@@ -2358,7 +2358,7 @@ namespace CloudStorage
 
             if (entity.v() > 0) result.PO(entity.M());
 
-            output.OO(TextConverter.T(result.M()));
+            output.Write(TextConverter.T(result.M()));
         }
 
         void EncodeXml()
@@ -2367,7 +2367,7 @@ namespace CloudStorage
             byte[] buffer = new byte[1000];
             int read;
             
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
@@ -2432,7 +2432,7 @@ namespace CloudStorage
                     }
                 }
             }
-            output.OO(ByteArrayHelper.pM(result.M()));
+            output.Write(ByteArrayHelper.pM(result.M()));
         }
 
         static int ToCodePoint(char high, char low)
@@ -2450,11 +2450,11 @@ namespace CloudStorage
             byte[] buffer = new byte[2048];
             int read;
 
-            while ((read = input.AN(buffer, 0, buffer.Length)) > 0)
+            while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
                 byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, ByteArrayHelper.C(), buffer, 0, read);
-                output.Aw(converted, 0, converted.Length);
+                output.Write(converted, 0, converted.Length);
             }
         }
 
@@ -2462,11 +2462,11 @@ namespace CloudStorage
         {
             byte[] buffer = new byte[2048];
             int read;
-            while ((read = input.AN(buffer, 0, buffer.Length)) > 0)
+            while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
                 byte[] converted = System.Text.Encoding.Convert(ByteArrayHelper.C(), System.Text.Encoding.UTF8, buffer, 0, read);
-                output.Aw(converted, 0, converted.Length);
+                output.Write(converted, 0, converted.Length);
             }
         }
 
@@ -2476,7 +2476,7 @@ namespace CloudStorage
             byte[] buffer = new byte[1000];
             int read;
 
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
@@ -2487,7 +2487,7 @@ namespace CloudStorage
             // Encoder
             string encoded = EncodePunycode(text);
 
-            output.OO(TextConverter.T(encoded));
+            output.Write(TextConverter.T(encoded));
         }
 
         void DecodePunycodeStream()
@@ -2495,7 +2495,7 @@ namespace CloudStorage
             ByteComparer collector = new ByteComparer();
             byte[] buffer = new byte[1000];
             int read;
-            while ((read = input.Os(buffer)) != -1)
+            while ((read = input.ReadFully(buffer)) != -1)
             {
                 UpdateProgress();
                 collector.q(buffer, 0, read);
@@ -2505,7 +2505,7 @@ namespace CloudStorage
             if (text == null) return;
 
             string decoded = DecodePunycode(text);            
-            output.OO(TextConverter.T(decoded));
+            output.Write(TextConverter.T(decoded));
         }
 
         public static string EncodePunycode(string text)
@@ -2665,7 +2665,7 @@ namespace CloudStorage
             while (true)
             {
                 if (useStreams) UpdateProgress();
-                c = source.OB();
+                c = source.ReadByte();
                 if (c < 0) return result.M();
 
                 byte b = (byte)(c & 0x7f);
@@ -2679,7 +2679,7 @@ namespace CloudStorage
                     inBase64 = false;
                     if (base64.K() == 0)
                     {
-                        if (useStreams) output.OO(markers[0]); else result.PO((char)(markers[0] & 0xff));
+                        if (useStreams) output.Write(markers[0]); else result.PO((char)(markers[0] & 0xff));
                     }
                     else
                     {
@@ -2696,14 +2696,14 @@ namespace CloudStorage
                         {
                             chars.PO((char)(((bytes[j] & 0xff) << 8) | bytes[j + 1] & 0xff));
                         }
-                        if (useStreams) output.OO(ByteArrayHelper.pM(chars.M())); else result.PO(chars.M());
+                        if (useStreams) output.Write(ByteArrayHelper.pM(chars.M())); else result.PO(chars.M());
                     }
                 }
                 else
                 {
                     if (inBase64 == false)
                     {
-                        if (useStreams) output.OO(b); else result.PO((char)(b & 0xff));
+                        if (useStreams) output.Write(b); else result.PO((char)(b & 0xff));
                     }
                     else
                     {
@@ -2732,7 +2732,7 @@ namespace CloudStorage
             {
                 byte[] buffer = new byte[1000];
                 int read;
-                while ((read = input.Os(buffer)) != -1)
+                while ((read = input.ReadFully(buffer)) != -1)
                 {
                     UpdateProgress();
                     collector.q(buffer, 0, read);
@@ -2758,8 +2758,8 @@ namespace CloudStorage
                 {
                     if (useStreams)
                     {
-                        output.OO(FlushUtf7(pending, markers));
-                        output.OO(markers);
+                        output.Write(FlushUtf7(pending, markers));
+                        output.Write(markers);
                     }
                     else
                     {
@@ -2773,8 +2773,8 @@ namespace CloudStorage
                 {
                     if (useStreams)
                     {
-                        output.OO(FlushUtf7(pending, markers));
-                        output.OO(pair[1]);
+                        output.Write(FlushUtf7(pending, markers));
+                        output.Write(pair[1]);
                     }
                     else
                     {
@@ -2786,8 +2786,8 @@ namespace CloudStorage
                 {
                     if (useStreams)
                     {
-                        output.OO(FlushUtf7(pending, markers));
-                        output.OO(pair[1]);
+                        output.Write(FlushUtf7(pending, markers));
+                        output.Write(pair[1]);
                     }
                     else
                     {
@@ -2802,7 +2802,7 @@ namespace CloudStorage
             }
             if (useStreams)
             {
-                output.OO(FlushUtf7(pending, markers));
+                output.Write(FlushUtf7(pending, markers));
             }
             else
             {
@@ -2816,9 +2816,9 @@ namespace CloudStorage
             if (pending == null || pending.K() <= 0) return StringUtil.pkc;
             ByteSource source = new ByteSource(pending.r());
             ByteCollector target = new ByteCollector();
-            target.OO(markers[0]);
+            target.Write(markers[0]);
             EncodeBase64Stream(source, target, false, false, false);
-            target.OO(markers[1]);
+            target.Write(markers[1]);
             byte[] encoded = target.Y();
             if (useModifiedUtf7)
             {
@@ -2884,7 +2884,7 @@ namespace CloudStorage
                     length = Math.Min(length, int.Parse(parts[sizeIndex]) / 8);
                 }
 
-                output.Aw(mac, 0, length);
+                output.Write(mac, 0, length);
             }
             catch (Exception ex)
             {
@@ -2951,7 +2951,7 @@ namespace CloudStorage
             int length = 0;
             for (; count > 0; --count)
             {
-                int c = input.OB();
+                int c = input.ReadByte();
                 UpdateProgress();
                 if (c == -1)
                 {
@@ -2977,15 +2977,15 @@ namespace CloudStorage
                 }
                 if (length >= yencLineLength)
                 {
-                    output.Aw(line, 0, length);
-                    output.OO(StringUtil.N);
+                    output.Write(line, 0, length);
+                    output.Write(StringUtil.N);
                     length = 0;
                 }
             }
             if (length > 0)
             {
-                output.Aw(line, 0, length);
-                output.OO(StringUtil.N);
+                output.Write(line, 0, length);
+                output.Write(StringUtil.N);
             }
         }
 
@@ -2993,7 +2993,7 @@ namespace CloudStorage
         {
             try
             {
-                long size = input.OL();
+                long size = input.Available();
                 CrcState totalCrc = null;
                 if (crcMode > 0)
                 {
@@ -3006,24 +3006,24 @@ namespace CloudStorage
                     while (offset < size)
                     {
                         CrcState partCrc = new CrcState();
-                        output.OO(TextConverter.T(YencBeginLine(part, yencLineLength, size, fileName) + "\r\n"));
+                        output.Write(TextConverter.T(YencBeginLine(part, yencLineLength, size, fileName) + "\r\n"));
                         long length = (offset + partSize) > size ? (size - offset) : partSize;
-                        output.OO(TextConverter.T(YencPartLine(offset, length) + "\r\n"));
+                        output.Write(TextConverter.T(YencPartLine(offset, length) + "\r\n"));
 
                         WriteYencData(length, partCrc, totalCrc);
 
                         string trailer = YencPartEndLine(part, length, partCrc, (offset + length == size) ? totalCrc : null) + "\r\n";
-                        output.OO(TextConverter.T(trailer));
+                        output.Write(TextConverter.T(trailer));
                         offset += length;
                         ++part;
                     }
                 }
                 else
                 { // single part
-                    output.OO(TextConverter.T(YencBeginLine(0, yencLineLength, size, fileName) + "\r\n"));
+                    output.Write(TextConverter.T(YencBeginLine(0, yencLineLength, size, fileName) + "\r\n"));
                     WriteYencData(size, null, totalCrc);
                     string trailer = YencEndLine(size, totalCrc);
-                    output.OO(TextConverter.T(trailer));
+                    output.Write(TextConverter.T(trailer));
                 }
             }
             catch (System.Exception ex)
@@ -3080,7 +3080,7 @@ namespace CloudStorage
                 try
                 {
                     value -= 42;
-                    output.OO(value);
+                    output.Write(value);
                     partCrc.g(value);
                     if (totalCrc != null)
                     {
@@ -3113,7 +3113,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    c = input.OB();
+                    c = input.ReadByte();
                     UpdateProgress();
                 }
                 catch (System.IO.IOException ex)

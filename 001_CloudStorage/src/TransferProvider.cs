@@ -78,7 +78,7 @@ namespace CloudStorage {
 		/// <summary>The bytes to upload: the upload stream, else the local file; encrypted when a password or key is set.</summary>
 		protected byte[] ReadUpload() {
 			byte[] data;
-			if (uploadStream != null) { MemoryStream m = new MemoryStream(); uploadStream.H.CopyTo(m); data = m.ToArray(); }
+			if (uploadStream != null) { MemoryStream m = new MemoryStream(); uploadStream.BaseStream.CopyTo(m); data = m.ToArray(); }
 			else if (localFile.GetLength() > 0) {
 				if (!new FileMaskMatcher(localFile.GetText()).CanRead()) throw new ServiceException(611, "Cannot open file \"" + localFile.GetText() + "\" for reading.");
 				data = File.ReadAllBytes(localFile.GetText());
@@ -113,7 +113,7 @@ namespace CloudStorage {
 					data = plain.ToArray();
 				} finally { downloadStream = savedStream; localFile.SetText(savedFile); DeleteTempFile(temp.GetText()); }
 			}
-			if (localStream != null) localStream.H.Write(data, 0, data.Length);
+			if (localStream != null) localStream.BaseStream.Write(data, 0, data.Length);
 			else if (localFile.GetLength() > 0)
 				using (FileStream f = new FileStream(localFile.GetText(), startByte > 0 ? FileMode.Append : FileMode.Create)) f.Write(data, 0, data.Length);
 			if (events != null) events.FireTransfer(1, data.Length, 100, data);
