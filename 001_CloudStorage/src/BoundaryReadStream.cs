@@ -158,7 +158,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.m(data, remaining, bufferLength - remaining);
+				int read = inner.ReadUpTo(data, remaining, bufferLength - remaining);
 				// Assigns streamOpen as a side effect; -1 from the inner stream closes it and adds
 				// no bytes.
 				if ((streamOpen = read != -1) == false)
@@ -188,7 +188,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = await inner.M(data, remaining, bufferLength - remaining);
+				int read = await inner.ReadBytesAsync(data, remaining, bufferLength - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;
@@ -217,7 +217,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.m(data, remaining, size - remaining);
+				int read = inner.ReadUpTo(data, remaining, size - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;
@@ -245,7 +245,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = await inner.M(data, remaining, size - remaining);
+				int read = await inner.ReadBytesAsync(data, remaining, size - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;

@@ -522,7 +522,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			CertFileStream ipworksssl = null;
 			try {
 				ipworksssl = new CertFileStream(sa);
-				await ipworksssl.S(exportedContent, 0, exportedContent.Length);
+				await ipworksssl.WriteAsync(exportedContent, 0, exportedContent.Length);
 			}
 			catch (ApiException) {
 				// A null stream means the constructor failed, so the error is reported as an open
@@ -534,7 +534,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 			finally {
 				if (ipworksssl != null)
-					ipworksssl.uy();
+					ipworksssl.CloseStream();
 			}
 		}
 	}
@@ -581,8 +581,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				}
 				else if (storeType == 2) {
 					var pem = new CertFileStream(StringUtil2.Vm(storeContent));
-					pem.dj(certData);
-					pem.uy();
+					pem.Write(certData);
+					pem.CloseStream();
 				}
 				else
 					storeContent = StringUtil2.W(certData);

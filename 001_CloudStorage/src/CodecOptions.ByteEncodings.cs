@@ -43,7 +43,7 @@ namespace CloudStorage {
 			int count;
 			int lineCount = 0;
 			while (true) {
-				count = input.uA(group);
+				count = input.ReadBuffer(group);
 				// Progress is reported only when working on this object's own Source and
 				// OutputStream.
 				if (input == Source && output == OutputStream)
@@ -54,26 +54,26 @@ namespace CloudStorage {
 				case -1:
 					return;
 				case 1:
-					output.dj(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
-					output.dj(GetBase64Char((group[0] << 4) & 0x30, urlSafe));
+					output.WriteChar(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
+					output.WriteChar(GetBase64Char((group[0] << 4) & 0x30, urlSafe));
 					if (pad && !urlSafe) {
-						output.dj('=');
-						output.dj('=');
+						output.WriteChar('=');
+						output.WriteChar('=');
 					}
 					break;
 				case 2:
-					output.dj(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
-					output.dj(GetBase64Char((((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0xf)), urlSafe));
-					output.dj(GetBase64Char((group[1] << 2) & 0x3c, urlSafe));
+					output.WriteChar(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
+					output.WriteChar(GetBase64Char((((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0xf)), urlSafe));
+					output.WriteChar(GetBase64Char((group[1] << 2) & 0x3c, urlSafe));
 					if (pad && !urlSafe)
-						output.dj('=');
+						output.WriteChar('=');
 
 					break;
 				case 3:
-					output.dj(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
-					output.dj(GetBase64Char((((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0xf)), urlSafe));
-					output.dj(GetBase64Char((((group[1] << 2) & 0x3c) + ((group[2] >> 6) & 0x3)), urlSafe));
-					output.dj(GetBase64Char(group[2] & 0x3f, urlSafe));
+					output.WriteChar(GetBase64Char((group[0] >> 2) & 0x3f, urlSafe));
+					output.WriteChar(GetBase64Char((((group[0] << 4) & 0x30) + ((group[1] >> 4) & 0xf)), urlSafe));
+					output.WriteChar(GetBase64Char((((group[1] << 2) & 0x3c) + ((group[2] >> 6) & 0x3)), urlSafe));
+					output.WriteChar(GetBase64Char(group[2] & 0x3f, urlSafe));
 					break;
 				}
 				// lineCount grows by 4 per group, and a break is written only when it equals
@@ -82,8 +82,8 @@ namespace CloudStorage {
 				if (breakLines && !urlSafe) {
 					lineCount += 4;
 					if (lineCount == LineLength) {
-						output.dj(CharsetHolder.awc);
-						output.dj(CharsetHolder.awd);
+						output.WriteLowByte(CharsetHolder.awc);
+						output.WriteLowByte(CharsetHolder.awd);
 						lineCount = 0;
 					}
 				}
@@ -119,7 +119,7 @@ namespace CloudStorage {
 				while (filled < 4) {
 					if (!(position < available)) {
 						position = 0;
-						available = input.uA(chunk);
+						available = input.ReadBuffer(chunk);
 					}
 					if (input == Source && output == OutputStream)
 						ReportProgress();
@@ -153,16 +153,16 @@ namespace CloudStorage {
 				outCount = quad[3] == 99 ? (quad[2] == 99 ? 1 : 2) : 3;
 				switch (outCount) {
 				case 1:
-					output.dj(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+					output.WriteLowByte(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
 					break;
 				case 2:
-					output.dj(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
-					output.dj(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
+					output.WriteLowByte(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+					output.WriteLowByte(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
 					break;
 				case 3:
-					output.dj(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
-					output.dj(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
-					output.dj(((quad[2] << 6) | quad[3]) & 0xff);
+					output.WriteLowByte(((quad[0] << 2) | (quad[1] >> 4)) & 0xff);
+					output.WriteLowByte(((quad[1] << 4) | (quad[2] >> 2)) & 0xff);
+					output.WriteLowByte(((quad[2] << 6) | quad[3]) & 0xff);
 					break;
 				}
 				if (available < 0)
@@ -180,7 +180,7 @@ namespace CloudStorage {
 			// With IsTrimming() set, symbols come from the second 32 entries of base32Alphabet.
 			int offset = this.IsTrimming() ? 32 : 0;
 			while (true) {
-				count = Source.uA(group);
+				count = Source.ReadBuffer(group);
 				ReportProgress();
 				// Each 5-byte group gives 8 symbols. A short final group gives 2, 4, 5 or 7
 				// symbols and is padded with '=' to 8.
@@ -188,54 +188,54 @@ namespace CloudStorage {
 				case -1:
 					return;
 				case 1:
-					OutputStream.dj(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[((group[0] << 2) & 0x1c) + offset]);
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
+					OutputStream.WriteChar(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[0] << 2) & 0x1c) + offset]);
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
 					break;
 				case 2:
-					OutputStream.dj(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[((group[1] << 4) & 0x10) + offset]);
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
+					OutputStream.WriteChar(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[1] << 4) & 0x10) + offset]);
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
 					break;
 				case 3:
-					OutputStream.dj(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[2] << 1) & 0x1e) + offset]);
-					OutputStream.dj('=');
-					OutputStream.dj('=');
-					OutputStream.dj('=');
+					OutputStream.WriteChar(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[2] << 1) & 0x1e) + offset]);
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
+					OutputStream.WriteChar('=');
 					break;
 				case 4:
-					OutputStream.dj(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[2] << 1) & 0x1e) + ((group[3] >> 7) & 0x1)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[3] >> 2) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[((group[3] << 3) & 0x18) + offset]);
-					OutputStream.dj('=');
+					OutputStream.WriteChar(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[2] << 1) & 0x1e) + ((group[3] >> 7) & 0x1)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[3] >> 2) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[3] << 3) & 0x18) + offset]);
+					OutputStream.WriteChar('=');
 					break;
 				case 5:
-					OutputStream.dj(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[2] << 1) & 0x1e) + ((group[3] >> 7) & 0x1)) + offset]);
-					OutputStream.dj(base32Alphabet[((group[3] >> 2) & 0x1f) + offset]);
-					OutputStream.dj(base32Alphabet[(((group[3] << 3) & 0x18) + ((group[4] >> 5) & 0x7)) + offset]);
-					OutputStream.dj(base32Alphabet[(group[4] & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[0] >> 3) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[0] << 2) & 0x1c) + ((group[1] >> 6) & 0x3)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[1] >> 1) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[1] << 4) & 0x10) + ((group[2] >> 4) & 0xf)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[2] << 1) & 0x1e) + ((group[3] >> 7) & 0x1)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[((group[3] >> 2) & 0x1f) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(((group[3] << 3) & 0x18) + ((group[4] >> 5) & 0x7)) + offset]);
+					OutputStream.WriteChar(base32Alphabet[(group[4] & 0x1f) + offset]);
 					break;
 				}
 			}
@@ -259,7 +259,7 @@ namespace CloudStorage {
 				while (filled < 8) {
 					if (!(position < available)) {
 						position = 0;
-						available = Source.uA(chunk);
+						available = Source.ReadBuffer(chunk);
 					}
 					ReportProgress();
 					// Input that ends part way through an 8-symbol group drops that group.
@@ -276,29 +276,29 @@ namespace CloudStorage {
 					symbols--;
 				switch (symbols) {
 				case 2:
-					OutputStream.dj(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+					OutputStream.WriteLowByte(((group[0] << 3) | (group[1] >> 2)) & 0xff);
 					break;
 				case 4:
-					OutputStream.dj(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-					OutputStream.dj(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+					OutputStream.WriteLowByte(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+					OutputStream.WriteLowByte(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
 					break;
 				case 5:
-					OutputStream.dj(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-					OutputStream.dj(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-					OutputStream.dj(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+					OutputStream.WriteLowByte(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+					OutputStream.WriteLowByte(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+					OutputStream.WriteLowByte(((group[3] << 4) | (group[4] >> 1)) & 0xff);
 					break;
 				case 7:
-					OutputStream.dj(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-					OutputStream.dj(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-					OutputStream.dj(((group[3] << 4) | (group[4] >> 1)) & 0xff);
-					OutputStream.dj(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
+					OutputStream.WriteLowByte(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+					OutputStream.WriteLowByte(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+					OutputStream.WriteLowByte(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+					OutputStream.WriteLowByte(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
 					break;
 				case 8:
-					OutputStream.dj(((group[0] << 3) | (group[1] >> 2)) & 0xff);
-					OutputStream.dj(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
-					OutputStream.dj(((group[3] << 4) | (group[4] >> 1)) & 0xff);
-					OutputStream.dj(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
-					OutputStream.dj(((group[6] << 5) | group[7]) & 0xff);
+					OutputStream.WriteLowByte(((group[0] << 3) | (group[1] >> 2)) & 0xff);
+					OutputStream.WriteLowByte(((group[1] << 6) | (group[2] << 1) | (group[3] >> 4)) & 0xff);
+					OutputStream.WriteLowByte(((group[3] << 4) | (group[4] >> 1)) & 0xff);
+					OutputStream.WriteLowByte(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
+					OutputStream.WriteLowByte(((group[6] << 5) | group[7]) & 0xff);
 					break;
 				}
 			}
@@ -342,17 +342,17 @@ namespace CloudStorage {
 			int read;
 			byte[] escape = new byte[3];
 			escape[0] = (byte)'%';
-			while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+			while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
 				for (int index = 0; index < read; index++) {
 					byte b = chunk[index];
 					// SafeTable covers only codes 32 to 127, indexed from ' '. Other bytes are
 					// always escaped, so 0x0A becomes "%0A".
 					if (b >= ' ' && b < 128 && safe[b - ' ']) {
-						OutputStream.dj(b);
+						OutputStream.WriteLowByte(b);
 					} else {
 						escape[1] = (byte)hexChars[(b >> 4) & 0xf];
 						escape[2] = (byte)hexChars[b & 0xf];
-						OutputStream.f(escape, 0, 3);
+						OutputStream.Write(escape, 0, 3);
 					}
 				}
 				ReportProgress();
@@ -368,7 +368,7 @@ namespace CloudStorage {
 			byte[] chunk = new byte[1000];
 			while (true) {
 				int read;
-				read = Source.uA(chunk);
+				read = Source.ReadBuffer(chunk);
 				if (read == -1)
 					break;
 				ReportProgress();
@@ -390,7 +390,7 @@ namespace CloudStorage {
 				} else if (ch == '+') {
 					value = ' ';
 				}
-				OutputStream.dj(value);
+				OutputStream.WriteLowByte(value);
 			}
 		}
 
@@ -403,14 +403,14 @@ namespace CloudStorage {
 			byte[] chunk = new byte[1000];
 			while (true) {
 				int read;
-				read = Source.uA(chunk);
+				read = Source.ReadBuffer(chunk);
 				if (read == -1)
 					break;
 				ReportProgress();
 				collected.C(chunk, 0, read);
 			}
 			// The whole input is held in memory before conversion.
-			OutputStream.dj(StringUtil2.mS(StringUtil2.Vb(collected.M()), "ISO-2022-JP"));
+			OutputStream.Write(StringUtil2.mS(StringUtil2.Vb(collected.M()), "ISO-2022-JP"));
 		}
 
 		internal async Task WriteIso2022JpTextAsync() {
@@ -422,13 +422,13 @@ namespace CloudStorage {
 			byte[] chunk = new byte[1000];
 			while (true) {
 				int read;
-				read = Source.uA(chunk);
+				read = Source.ReadBuffer(chunk);
 				if (read == -1)
 					break;
 				ReportProgress();
 				collected.C(chunk, 0, read);
 			}
-			OutputStream.dj(StringUtil2.Vo(StringUtil2.mX(collected.M(), "ISO-2022-JP")));
+			OutputStream.Write(StringUtil2.Vo(StringUtil2.mX(collected.M(), "ISO-2022-JP")));
 		}
 
 		internal async Task WriteIso2022JpBytesAsync() {
@@ -436,12 +436,12 @@ namespace CloudStorage {
 		}
 
 		internal void WriteUuencoded() {
-			OutputStream.dj(StringUtil2.Vo("begin " + fileMode + " " + fileName + "\r\n"));
+			OutputStream.Write(StringUtil2.Vo("begin " + fileMode + " " + fileName + "\r\n"));
 			int read;
 			while (true) {
 				// 45 input bytes fill one line: 60 symbols plus a length character, which is 45 +
 				// 32 = 'M'.
-				read = Source.m(this.LineBuffer, 0, 45);
+				read = Source.ReadUpTo(this.LineBuffer, 0, 45);
 				if (read == -1)
 					break;
 				ReportProgress();
@@ -471,9 +471,9 @@ namespace CloudStorage {
 				}
 				CurrentBuffer[EndLine++] = (byte)'\r';
 				CurrentBuffer[EndLine++] = (byte)'\n';
-				OutputStream.f(CurrentBuffer, 0, EndLine);
+				OutputStream.Write(CurrentBuffer, 0, EndLine);
 			}
-			OutputStream.dj(StringUtil2.Vo("`\r\nend\r\n"));
+			OutputStream.Write(StringUtil2.Vo("`\r\nend\r\n"));
 		}
 
 		internal async Task WriteUuencodedAsync() {
@@ -519,7 +519,7 @@ namespace CloudStorage {
 						fourth = fourth == '`' ? 0 : fourth - 32;
 						CurrentBuffer[EndLine++] = (byte)((third << 6) + fourth);
 					}
-					OutputStream.f(CurrentBuffer, 0, count);
+					OutputStream.Write(CurrentBuffer, 0, count);
 					if (this.LineBuffer[BeginLine] == '\n') {
 						BeginLine++;
 					} else if (this.LineBuffer[BeginLine] == '\r' && this.LineBuffer[BeginLine + 1] == '\n') {
@@ -530,7 +530,7 @@ namespace CloudStorage {
 					if (BeginLine < 63) {
 						Array.Copy(this.LineBuffer, BeginLine, this.LineBuffer, 0, 63 - BeginLine);
 					}
-					int read = Source.m(this.LineBuffer, 63 - BeginLine, BeginLine);
+					int read = Source.ReadUpTo(this.LineBuffer, 63 - BeginLine, BeginLine);
 					ReportProgress();
 					// The first empty read does not stop decoding, because bytes still in the
 					// window may hold one more line. The second empty read does.
@@ -589,7 +589,7 @@ namespace CloudStorage {
 			}
 			CurrentBuffer[end++] = (byte)'\r';
 			CurrentBuffer[end++] = (byte)'\n';
-			OutputStream.f(CurrentBuffer, 0, end);
+			OutputStream.Write(CurrentBuffer, 0, end);
 			CurrentBuffer = next;
 		}
 		private async Task FlushQuotedPrintableLineAsync() {
@@ -597,7 +597,7 @@ namespace CloudStorage {
 		}
 
 		internal void EncodeQuotedPrintable() {
-			int ch = Source.uA();
+			int ch = Source.ReadByte();
 			// '\n' here means no look-ahead byte is pending.
 			int next = '\n';
 			EndLine = 0;
@@ -605,10 +605,10 @@ namespace CloudStorage {
 				// CR LF ends a hard line. A CR alone is escaped as =0D, and the byte read after it
 				// is handled next.
 				if (ch == '\r') {
-					if ((next = Source.uA()) == '\n') {
+					if ((next = Source.ReadByte()) == '\n') {
 						ReportProgress();
 						FlushQuotedPrintableLine();
-						ch = Source.uA();
+						ch = Source.ReadByte();
 						ReportProgress();
 						continue;
 					}
@@ -624,7 +624,7 @@ namespace CloudStorage {
 					FlushQuotedPrintableLine();
 				}
 				if (next == '\n') {
-					ch = Source.uA();
+					ch = Source.ReadByte();
 				} else {
 					ch = next;
 				}
@@ -633,7 +633,7 @@ namespace CloudStorage {
 			}
 			// The last line is written without CR LF, and its trailing whitespace is not escaped.
 			if (EndLine > 0) {
-				OutputStream.f(CurrentBuffer, 0, EndLine);
+				OutputStream.Write(CurrentBuffer, 0, EndLine);
 			}
 		}
 		internal async Task EncodeQuotedPrintableAsync() {
@@ -652,7 +652,7 @@ namespace CloudStorage {
 			int ch;
 			byte[] pair = new byte[2];
 			while (true) {
-				ch = Source.uA();
+				ch = Source.ReadByte();
 				if (ch == -1)
 					break;
 				ReportProgress();
@@ -660,21 +660,21 @@ namespace CloudStorage {
 					int next = 0;
 					// An '=' as the very last byte ends decoding with no output, even when not
 					// lenient.
-					if ((next = Source.uA()) == -1) {
+					if ((next = Source.ReadByte()) == -1) {
 						return;
 					}
 					ReportProgress();
 					// "==" must be followed by CR LF. The two characters after that are then read
 					// as the escape.
 					if (next == '=') {
-						int read = Source.uA(pair);
+						int read = Source.ReadBuffer(pair);
 						ReportProgress();
 						try {
 							if (!(read == 2)) {
 								throw new ApiException(1, "Protocol error.");
 							}
 							if (pair[0] == '\r' && pair[1] == '\n') {
-								if ((next = Source.uA()) == -1) {
+								if ((next = Source.ReadByte()) == -1) {
 									throw new ApiException(1, "Protocol error.");
 								}
 								ReportProgress();
@@ -685,19 +685,19 @@ namespace CloudStorage {
 							// Only protocol errors (code 1) are recovered in lenient mode. The
 							// bytes read so far are written unchanged.
 							if (lenient && ex.U() == 1) {
-								OutputStream.dj(ch);
-								OutputStream.dj(next);
-								OutputStream.f(pair, 0, read);
+								OutputStream.WriteLowByte(ch);
+								OutputStream.WriteLowByte(next);
+								OutputStream.Write(pair, 0, read);
 								continue;
 							}
 							throw ex;
 						}
 					}
 					pair[0] = (byte)next;
-					if ((next = Source.uA()) == -1) {
+					if ((next = Source.ReadByte()) == -1) {
 						if (lenient) {
-							OutputStream.dj(StringUtil2.Vu("="));
-							OutputStream.f(pair, 0, 1);
+							OutputStream.Write(StringUtil2.Vu("="));
+							OutputStream.Write(pair, 0, 1);
 							return;
 						} else {
 							throw new ApiException(1, "Protocol error.");
@@ -713,17 +713,17 @@ namespace CloudStorage {
 						// digits. Example: "aF" gives (10 << 4) | 15 = 0xAF.
 						int value = (byte)(((pair[0] - (pair[0] > ('`') ? ('W') : (pair[0] > ('@') ? ('7') : ('0')))) << 4) & 0xf0);
 						value |= (byte)((pair[1] - (pair[1] > ('`') ? ('W') : (pair[1] > ('@') ? ('7') : ('0')))) & 0xf);
-						OutputStream.dj(value);
+						OutputStream.WriteLowByte(value);
 					} else {
 						if (lenient) {
-							OutputStream.dj(StringUtil2.Vu("="));
-							OutputStream.dj(pair);
+							OutputStream.Write(StringUtil2.Vu("="));
+							OutputStream.Write(pair);
 						} else {
 							throw new ApiException(1, "Protocol error.");
 						}
 					}
 				} else {
-					OutputStream.dj(ch);
+					OutputStream.WriteLowByte(ch);
 				}
 			}
 		}
@@ -740,9 +740,9 @@ namespace CloudStorage {
 				byte[] hash = hasher.ComputeHash(Source.g);
 				if (hashAsHex) {
 					byte[] hex = HexEncode(hash, isDisposed);
-					OutputStream.f(hex, 0, hex.Length);
+					OutputStream.Write(hex, 0, hex.Length);
 				} else {
-					OutputStream.f(hash, 0, hash.Length);
+					OutputStream.Write(hash, 0, hash.Length);
 				}
 			} catch (Exception ex) {
 				throw new ApiException(ex);
@@ -763,10 +763,10 @@ namespace CloudStorage {
 				byte[] hex = new byte[chunk.Length * 2]; // output hex characters
 				int read = 0;
 				// Read raw data and write out all read bytes as hex characters
-				while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+				while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
 					ReportProgress();
 					read = HexEncodeInto(chunk, 0, hex, 0, read, isDisposed);
-					OutputStream.f(hex, 0, read);
+					OutputStream.Write(hex, 0, read);
 				}
 			} catch (Exception ex) {
 				throw new ApiException(ex);
@@ -833,7 +833,7 @@ namespace CloudStorage {
 				// Errors from closing the target are ignored so they cannot replace the result or
 				// the original exception.
 				try {
-					target.uy();
+					target.CloseStream();
 				} catch (IOException) {
 				}
 			}
@@ -844,7 +844,7 @@ namespace CloudStorage {
 				int read = 0;
 				byte[] chunk = new byte[4096]; // raw chunk to be read
 				byte[] decoded = new byte[chunk.Length / 2]; // output chars
-				while ((read = input.uA(chunk)) > 0) {
+				while ((read = input.ReadBuffer(chunk)) > 0) {
 					// Every read must return an even count, because a digit pair is never carried
 					// across reads.
 					if (read % 2 != 0) {
@@ -854,7 +854,7 @@ namespace CloudStorage {
 					if (owner != null)
 						owner.ReportProgress();
 					int written = HexDecodeInto(chunk, 0, decoded, 0, read);
-					output.f(decoded, 0, written);
+					output.Write(decoded, 0, written);
 				}
 			} catch (Exception ex) {
 				throw new ApiException(ex);

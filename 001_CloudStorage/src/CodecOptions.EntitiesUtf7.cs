@@ -12,7 +12,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         byte[] chunk = new byte[1000];
         // The whole stream is buffered before decoding, so an entity split across two 1000-byte
         // chunks is still recognized.
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
             received.C(chunk, 0, count);
@@ -75,7 +75,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         // "a&b" yields "ab".
         if (entity.GetLength() > 0)
             result.Append(entity.GetText());
-        this.c.dj(this.awn.o(result.GetText()));
+        this.c.Write(this.awn.o(result.GetText()));
     }
 
     private async Task EncodeEntities()
@@ -83,7 +83,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
             received.C(chunk, 0, count);
@@ -154,7 +154,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 }
             }
 
-            this.c.dj(StringUtil2.Vo(result.GetText()));
+            this.c.Write(StringUtil2.Vo(result.GetText()));
         }
     }
 
@@ -163,7 +163,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
             received.C(chunk, 0, count);
@@ -174,7 +174,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         if (text != null)
         {
             converted = CodecOptions.pS(text);
-            this.c.dj(this.awn.o(converted));
+            this.c.Write(this.awn.o(converted));
         }
 
         converted = null;
@@ -185,7 +185,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
             received.C(chunk, 0, count);
@@ -196,7 +196,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         if (text != null)
         {
             converted = CodecOptions.pi(text);
-            this.c.dj(this.awn.o(converted));
+            this.c.Write(this.awn.o(converted));
         }
 
         converted = null;
@@ -231,7 +231,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             if (toOutput)
                 this.Lr();
-            if ((value = reader.uA()) < 0)
+            if ((value = reader.ReadByte()) < 0)
                 break;
             // Only the low seven bits of each input byte are used, so a byte at or above 128 is
             // read as its ASCII counterpart.
@@ -248,7 +248,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 if (encoded.H() == 0)
                 {
                     if (toOutput)
-                        this.c.dj(markers[0]);
+                        this.c.WriteLowByte(markers[0]);
                     else
                         decoded.Append((char)(markers[0] & 0xFF));
                 } else
@@ -268,7 +268,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     for (; index < bytes.Length; index += 2)
                         text.Append((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
                     if (toOutput)
-                        this.c.dj(StringUtil2.Vo(text.GetText()));
+                        this.c.Write(StringUtil2.Vo(text.GetText()));
                     else
                         decoded.Append(text.GetText());
                     source = null;
@@ -280,7 +280,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 if (!inBase64)
                 {
                     if (toOutput)
-                        this.c.dj(current);
+                        this.c.WriteLowByte(current);
                     else
                         decoded.Append((char)(current & 0xFF));
                 } else
@@ -318,7 +318,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             chunk = new byte[1000];
             int count;
-            while ((count = await this.j.uy(chunk)) != -1)
+            while ((count = await this.j.ReadAsync(chunk)) != -1)
             {
                 this.Lr();
                 received.C(chunk, 0, count);
@@ -359,10 +359,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(markers);
+                    this.c.Write(markers);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -380,10 +380,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     {
                         IAuthMethod sink = this.c;
                         byte[] run = await this.EncodeShiftedRun(pending, markers);
-                        sink.dj(run);
+                        sink.Write(run);
                         sink = null;
                         run = null;
-                        this.c.dj(pair[1]);
+                        this.c.WriteLowByte(pair[1]);
                     } else
                     {
                         ByteBuffer3 target = result;
@@ -404,10 +404,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(pair[1]);
+                    this.c.WriteLowByte(pair[1]);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -423,10 +423,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(pair[1]);
+                    this.c.WriteLowByte(pair[1]);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -448,7 +448,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             IAuthMethod sink = this.c;
             byte[] run = await this.EncodeShiftedRun(pending, markers);
-            sink.dj(run);
+            sink.Write(run);
             sink = null;
             run = null;
         } else

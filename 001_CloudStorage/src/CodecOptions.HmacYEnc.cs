@@ -66,7 +66,7 @@ namespace CloudStorage
                     length = Math.Min(length, Int32.Parse(parts[lengthIndex]) / 8);
                 }
 
-                await c.S(hash, 0, length);
+                await c.WriteAsync(hash, 0, length);
             }
             catch (Exception e)
             {
@@ -94,7 +94,7 @@ namespace CloudStorage
             byte encoded = 0;
             while (count-- > 0)
             {
-                current = j.uA();
+                current = j.ReadByte();
                 Lr();
 
                 if (current == -1)
@@ -124,16 +124,16 @@ namespace CloudStorage
 
                 if (length >= gxc)
                 {
-                    await c.S(line, 0, length);
-                    c.dj(NameComparer.awe);
+                    await c.WriteAsync(line, 0, length);
+                    c.Write(NameComparer.awe);
                     length = 0;
                 }
             }
 
             if (length > 0)
             {
-                await c.S(line, 0, length);
-                c.dj(NameComparer.awe);
+                await c.WriteAsync(line, 0, length);
+                c.Write(NameComparer.awe);
             }
         }
 
@@ -161,26 +161,26 @@ namespace CloudStorage
                     while (done < totalLength)
                     {
                         partCrc = new Crc32();
-                        c.dj(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
+                        c.Write(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
                         partLength = done + gxb > totalLength ? totalLength - done : gxb;
 
-                        c.dj(awn.o(S(done, partLength) + "\r\n"));
+                        c.Write(awn.o(S(done, partLength) + "\r\n"));
 
                         await AO(partLength, partCrc, fileCrc);
 
                         partTrailer = q(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
 
-                        c.dj(awn.o(partTrailer));
+                        c.Write(awn.o(partTrailer));
                         done += partLength;
                         partNumber = partNumber + 1;
                     }
                 }
                 else
                 {
-                    c.dj(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
+                    c.Write(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
                     await AO(totalLength, null, fileCrc);
                     trailer = U(totalLength, fileCrc);
-                    c.dj(awn.o(trailer));
+                    c.Write(awn.o(trailer));
                 }
             }
             catch (Exception e)
@@ -205,7 +205,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    value = j.uA();
+                    value = j.ReadByte();
                     Lr();
                 }
                 catch (IOException e)
@@ -302,7 +302,7 @@ namespace CloudStorage
                 {
                     value -= 42;
 
-                    c.dj(value);
+                    c.WriteLowByte(value);
                     partCrc.p(value);
                     if (fileCrc != null)
                     {

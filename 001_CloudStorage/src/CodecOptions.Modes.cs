@@ -258,7 +258,7 @@ namespace CloudStorage {
                 // A return of -1 ends the input, so any other count from 1 to 3 is a group to
                 // encode. Progress is reported before that check, which gives one last report at
                 // the end.
-                int read = await source.uy(block);
+                int read = await source.ReadAsync(block);
                 // Progress moves only when this runs on the job's own source and target. A call
                 // with other streams leaves it alone.
                 if (source == this.Source && target == this.OutputStream) {
@@ -270,29 +270,29 @@ namespace CloudStorage {
                 switch (read) {
                     case 1:
                         // One byte gives two characters. For 0x4D the indices are 19 and 16.
-                        target.dj(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
-                        target.dj(CodecOptions.GetBase64Char(block[0] << 4 & 0x30, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[0] << 4 & 0x30, urlSafe));
                         // URL-safe output is never padded, even when padding is requested.
                         if (padding && !urlSafe) {
-                            target.dj('=');
-                            target.dj('=');
+                            target.WriteChar('=');
+                            target.WriteChar('=');
                         }
                         break;
                     case 2:
-                        target.dj(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
-                        target.dj(CodecOptions.GetBase64Char((block[0] << 4 & 0x30) + (block[1] >> 4 & 0xF), urlSafe));
-                        target.dj(CodecOptions.GetBase64Char(block[1] << 2 & 0x3C, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char((block[0] << 4 & 0x30) + (block[1] >> 4 & 0xF), urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[1] << 2 & 0x3C, urlSafe));
                         if (padding && !urlSafe) {
-                            target.dj('=');
+                            target.WriteChar('=');
                         }
                         break;
                     case 3:
                         // Three bytes give four 6-bit indices. For 0x4D 0x61 0x6E they are 19, 22,
                         // 5 and 46.
-                        target.dj(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
-                        target.dj(CodecOptions.GetBase64Char((block[0] << 4 & 0x30) + (block[1] >> 4 & 0xF), urlSafe));
-                        target.dj(CodecOptions.GetBase64Char((block[1] << 2 & 0x3C) + (block[2] >> 6 & 0x3), urlSafe));
-                        target.dj(CodecOptions.GetBase64Char(block[2] & 0x3F, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[0] >> 2 & 0x3F, urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char((block[0] << 4 & 0x30) + (block[1] >> 4 & 0xF), urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char((block[1] << 2 & 0x3C) + (block[2] >> 6 & 0x3), urlSafe));
+                        target.WriteChar(CodecOptions.GetBase64Char(block[2] & 0x3F, urlSafe));
                         break;
                 }
                 // URL-safe output never gets line breaks, even when lineBreaks is set.
@@ -301,8 +301,8 @@ namespace CloudStorage {
                     // lineCount grows by 4 per group and a break is written only on an exact
                     // match. With LineLength 76, a break follows every 19th group.
                     if (lineCount == this.LineLength) {
-                        target.dj(CharsetHolder.awc);
-                        target.dj(CharsetHolder.awd);
+                        target.WriteLowByte(CharsetHolder.awc);
+                        target.WriteLowByte(CharsetHolder.awd);
                         lineCount = 0;
                     }
                 }

@@ -104,7 +104,7 @@ namespace CloudStorage {
 			Array.Copy(this.O, offset, this.O, 0, count);
 			// Keep the unread tail by moving it to the front, then fill at most 63 - count more
 			// bytes, so tail plus new data never exceeds 63 characters.
-			int readCount = await this.j.M(this.O, count, 63 - count);
+			int readCount = await this.j.ReadBytesAsync(this.O, count, 63 - count);
 			// A result of -1 counts as no new data, so only the kept tail is returned.
 			if (readCount == -1)
 				readCount = 0;

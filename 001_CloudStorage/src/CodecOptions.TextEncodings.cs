@@ -38,7 +38,7 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
                 input.C(chunk, 0, read);
             }
@@ -86,7 +86,7 @@ namespace CloudStorage {
                 }
             } // an unterminated section is written as it stands
             if (inEntity) decoded.Append("&" + entity.GetText());
-            OutputStream.dj(EncodingHelpers.o(decoded.GetText()));
+            OutputStream.Write(EncodingHelpers.o(decoded.GetText()));
         }
 
         /// <summary>
@@ -104,7 +104,7 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
                 input.C(chunk, 0, read);
             }
@@ -143,7 +143,7 @@ namespace CloudStorage {
                     }
                 }
             }
-            OutputStream.dj(StringUtil2.Vo(encoded.GetText()));
+            OutputStream.Write(StringUtil2.Vo(encoded.GetText()));
         }
 
         /// <summary>
@@ -186,10 +186,10 @@ namespace CloudStorage {
         private void TranscodeFromUtf8() {
             byte[] chunk = new byte[2048];
             int read;
-            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+            while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
                 byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.K(), chunk, 0, read);
-                OutputStream.f(converted, 0, converted.Length);
+                OutputStream.Write(converted, 0, converted.Length);
             }
         }
 
@@ -199,10 +199,10 @@ namespace CloudStorage {
         private void TranscodeToUtf8() {
             byte[] chunk = new byte[2048];
             int read;
-            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+            while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
                 byte[] converted = System.Text.Encoding.Convert(StringUtil2.K(), System.Text.Encoding.UTF8, chunk, 0, read);
-                OutputStream.f(converted, 0, converted.Length);
+                OutputStream.Write(converted, 0, converted.Length);
             }
         }
 
@@ -213,14 +213,14 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
                 input.C(chunk, 0, read);
             }
             string text = EncodingHelpers.Y(input.M());
             if ((object)text == null) return;
             string encoded = PunycodeEncode(text);
-            OutputStream.dj(EncodingHelpers.o(encoded));
+            OutputStream.Write(EncodingHelpers.o(encoded));
         }
 
         /// <summary>
@@ -245,14 +245,14 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
                 input.C(chunk, 0, read);
             }
             string text = EncodingHelpers.Y(input.M());
             if ((object)text == null) return;
             string decoded = PunycodeDecode(text);
-            OutputStream.dj(EncodingHelpers.o(decoded));
+            OutputStream.Write(EncodingHelpers.o(decoded));
         }
 
         /// <summary>
@@ -451,7 +451,7 @@ namespace CloudStorage {
             // also for modified UTF-7.
             while (true) {
                 if (fromStream) ReportProgress();
-                read = input.uA();
+                read = input.ReadByte();
                 if (read < 0) return result.GetText();
                 byte value = (byte)(read & 0x007f);
                 if (!inBase64 && value == shift[0]) {
@@ -463,7 +463,7 @@ namespace CloudStorage {
                     inBase64 = false;
                     if (encoded.H() == 0) {
                         // was + - char 
-                        if (fromStream) OutputStream.dj(shift[0]); else result.Append((char)(shift[0] & 0xff));
+                        if (fromStream) OutputStream.WriteLowByte(shift[0]); else result.Append((char)(shift[0] & 0xff));
                     } else {
                         // try add missing =:s
                         while (encoded.H() % 4 != 0) {
@@ -477,11 +477,11 @@ namespace CloudStorage {
                         for (int i = 0; i < bytes.Length; i += 2) {
                             chars.Append((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
                         }
-                        if (fromStream) OutputStream.dj(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
+                        if (fromStream) OutputStream.Write(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
                     }
                 } else if (!inBase64) {
                     // normal char                     
-                    if (fromStream) OutputStream.dj(value); else result.Append((char)(value & 0xff));
+                    if (fromStream) OutputStream.WriteLowByte(value); else result.Append((char)(value & 0xff));
                 } else {
                     // decoding session, convert , to /
                     if (isModifiedUtf7 && value == 44) value = 47;
@@ -525,7 +525,7 @@ namespace CloudStorage {
             } else { // read all bytes from input stream
                 byte[] chunk = new byte[1000];
                 int read;
-                while (!((read = Source.uA(chunk)) == -1)) {
+                while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                     ReportProgress();
                     input.C(chunk, 0, read);
                 }
@@ -546,8 +546,8 @@ namespace CloudStorage {
                         pending.J(pair);
                     } else if (pair[1] == shift[0]) {
                         if (fromStream) {
-                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
-                            OutputStream.dj(shift);
+                            OutputStream.Write(this.Utf7FlushBits(pending, shift));
+                            OutputStream.Write(shift);
                         } else {
                             output.J(this.Utf7FlushBits(pending, shift));
                             output.J(shift);
@@ -562,8 +562,8 @@ namespace CloudStorage {
                         pair[1] >= 97 && pair[1] <= 122 ||
                         pair[1] == 32 || pair[1] == 9 || pair[1] == 13 || pair[1] == 10)) {
                         if (fromStream) {
-                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
-                            OutputStream.dj(pair[1]);
+                            OutputStream.Write(this.Utf7FlushBits(pending, shift));
+                            OutputStream.WriteLowByte(pair[1]);
                         } else {
                             output.J(this.Utf7FlushBits(pending, shift));
                             output.S((ushort)(pair[1] & 0xff));
@@ -573,7 +573,7 @@ namespace CloudStorage {
                     }
                 }
                 if (fromStream) {
-                    OutputStream.dj(this.Utf7FlushBits(pending, shift));
+                    OutputStream.Write(this.Utf7FlushBits(pending, shift));
                 } else {
                     output.J(this.Utf7FlushBits(pending, shift));
                 }
@@ -605,9 +605,9 @@ namespace CloudStorage {
             if (pending == null || !(pending.H() > 0)) return CharsetHolder.awa; else {
                 ByteArraySource source = new ByteArraySource(pending.M());
                 ByteArrayTarget target = new ByteArrayTarget();
-                target.dj(shift[0]);
+                target.WriteLowByte(shift[0]);
                 this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
-                target.dj(shift[1]);
+                target.WriteLowByte(shift[1]);
                 byte[] encoded = target.r();
                 // modified UTF-7 uses ',' in place of '/'
                 if (isModifiedUtf7) {
@@ -673,7 +673,7 @@ namespace CloudStorage {
                 if (parts.Length > lengthIndex) {
                     length = System.Math.Min(length, int.Parse(parts[lengthIndex]) / 8);
                 }
-                OutputStream.f(hash, 0, length);
+                OutputStream.Write(hash, 0, length);
             } catch (System.Exception ex) {
                 throw new ApiException(19, ApiException.b(ex));
             }
@@ -777,7 +777,7 @@ namespace CloudStorage {
             byte[] line = new byte[ChunkSize + 1];
             int length = 0;
             while (count > 0) {
-                int value = Source.uA();
+                int value = Source.ReadByte();
                 ReportProgress();
                 // end of input
                 if (value == -1) {
@@ -799,16 +799,16 @@ namespace CloudStorage {
                     line[length++] = encoded;
                 }
                 if (length >= ChunkSize) {
-                    OutputStream.f(line, 0, length);
-                    OutputStream.dj(CharsetHolder.awe);
+                    OutputStream.Write(line, 0, length);
+                    OutputStream.Write(CharsetHolder.awe);
                     length = 0;
                 }
                 count--;
             }
             // write the last, shorter line
             if (length > 0) {
-                OutputStream.f(line, 0, length);
-                OutputStream.dj(CharsetHolder.awe);
+                OutputStream.Write(line, 0, length);
+                OutputStream.Write(CharsetHolder.awe);
             }
         }
 
@@ -843,24 +843,24 @@ namespace CloudStorage {
                     int part = 1;          // part
                     while (done < size) {
                         Crc32 partCrc = new Crc32();
-                        OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(part, ChunkSize, size, fileName) + "\r\n"));
+                        OutputStream.Write(EncodingHelpers.o(this.BuildYBeginHeader(part, ChunkSize, size, fileName) + "\r\n"));
                         long length = done + partSize > size ? size - done : partSize;
-                        OutputStream.dj(EncodingHelpers.o(this.BuildYPartLine(done, length) + "\r\n"));
+                        OutputStream.Write(EncodingHelpers.o(this.BuildYPartLine(done, length) + "\r\n"));
                         WriteEncodedBody(length, partCrc, fullCrc);
                         // count, part crc, full crc
                         string trailer = this.BuildYEndPartTrailer(part, length, partCrc, done + length == size ? fullCrc : null) + "\r\n";
-                        OutputStream.dj(EncodingHelpers.o(trailer));
+                        OutputStream.Write(EncodingHelpers.o(trailer));
                         done += length;
                         part++;
                     }
                 } else {
                     // do non-multipart
                     // write first line
-                    OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(0, ChunkSize, size, fileName) + "\r\n"));
+                    OutputStream.Write(EncodingHelpers.o(this.BuildYBeginHeader(0, ChunkSize, size, fileName) + "\r\n"));
                     // make yenc
                     WriteEncodedBody(size, null, fullCrc);
                     string trailer = this.BuildYEndTrailer(size, fullCrc); // write last line
-                    OutputStream.dj(EncodingHelpers.o(trailer));
+                    OutputStream.Write(EncodingHelpers.o(trailer));
                 }
             } catch (System.Exception ex) {
                 throw new ApiException(ex);
@@ -939,7 +939,7 @@ namespace CloudStorage {
                 int value = (int)(line[i] == 61 ? line[i = i + 1] - 64u : line[i]);
                 try {
                     value -= 42;
-                    OutputStream.dj(value);
+                    OutputStream.WriteLowByte(value);
                     partCrc.p(value);
                     if (fullCrc != null) {
                         fullCrc.p(value);
@@ -999,7 +999,7 @@ namespace CloudStorage {
             Crc32 fullCrc = (bufferCount == 0 ? null : new Crc32());
             while (true) {
                 try {
-                    value = Source.uA();
+                    value = Source.ReadByte();
                     ReportProgress();
                 } catch (System.IO.IOException ex) {
                     throw new ApiException((System.Exception)ex);

@@ -137,7 +137,6 @@ namespace CloudStorage {
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
-		/// <summary>The text of the selected JSON value (ItemSyncClient reads ids and URIs with it).</summary>
 		/// <summary>Writes a JSON string property.</summary>
 		public Task i(string name, string value) {
 			RequestJson.String(name, value);

@@ -1190,7 +1190,7 @@ namespace CloudStorage
 					// Data is copied in 64 KiB reads until the stream reports zero.
 					byte[] buffer = new byte[65536];
 					int read;
-					while ((read = await stream.uy(buffer)) > 0)
+					while ((read = await stream.ReadAsync(buffer)) > 0)
 					{
 						output.AppendBytes(buffer, read);
 					}
@@ -1203,7 +1203,7 @@ namespace CloudStorage
 				if (ownsStream && stream != null)
 				{
 					try {
-						stream.uy();
+						stream.CloseStream();
 					}	catch (System.Exception) {
 					}
 				}

@@ -218,7 +218,7 @@ namespace CloudStorage
                     // exact multiple of the chunk size never has FIN set here.
                     var chunk = new byte[5242880];
                     int length;
-                    while ((length = await body.M(chunk, 0, chunk.Length)) > 0) {
+                    while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
                             sender.pJ(StringUtil2.Vm(StringUtil2.v(8, chunk, 0, length, true)), "RequestBody");
                         }
@@ -242,7 +242,7 @@ namespace CloudStorage
                     // error.
                     try
                     {
-                        body.uy();
+                        body.CloseStream();
                     }
                     catch (IOException)
                     {

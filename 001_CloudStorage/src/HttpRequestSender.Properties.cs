@@ -47,7 +47,7 @@ namespace CloudStorage
 					{
 						try
 						{
-							this.ggq.uy();
+							this.ggq.CloseStream();
 						}
 						catch (System.IO.IOException)
 						{

@@ -45,7 +45,7 @@ namespace CloudStorage
 						{
 							try
 							{
-								body.uy();
+								body.CloseStream();
 							}
 							catch (Exception)
 							{

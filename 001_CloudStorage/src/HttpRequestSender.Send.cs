@@ -152,7 +152,7 @@ namespace CloudStorage
 				// is 8192 bytes.
 				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
 				pp("Sending Body", "Info");
-				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
 					if (fos)
 					{
@@ -195,7 +195,7 @@ namespace CloudStorage
 					{
 						// IOException on disposal is swallowed so that it cannot hide an upload
 						// error.
-						stream.uy();
+						stream.CloseStream();
 					}
 					catch (IOException)
 					{
@@ -212,7 +212,7 @@ namespace CloudStorage
 				int count = 0;
 				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
 				byte[] buffer = new byte[fqf.C()];
-				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
 					if (frn >= 3)
 					{
@@ -233,7 +233,7 @@ namespace CloudStorage
 				{
 					try
 					{
-						stream.uy();
+						stream.CloseStream();
 					}
 					catch (IOException)
 					{

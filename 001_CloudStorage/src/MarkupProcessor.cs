@@ -195,7 +195,7 @@ namespace CloudStorage
 				{
 					try
 					{
-						inputStream.uy();
+						inputStream.CloseStream();
 					}
 					catch (IOException)
 					{

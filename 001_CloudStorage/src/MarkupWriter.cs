@@ -208,7 +208,7 @@ namespace CloudStorage {
 				else if (outputStream != null) {
 					await outputStream.WriteAsync(output, 0, output.Length);
 					await outputStream.FlushAsync();
-					if (closeStream) outputStream.uy();
+					if (closeStream) outputStream.CloseStream();
 				}
 			}
 			catch (IOException ex) {

@@ -30,7 +30,7 @@ namespace CloudStorage {
 			} else if (sourceStream != null) {
 				byte[] buffer = new byte[65536];
 				int read;
-				while ((read = await sourceStream.M(buffer, 0, buffer.Length)) > 0) output.Write(buffer, 0, read);
+				while ((read = await sourceStream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0) output.Write(buffer, 0, read);
 			} else if (Data != null) {
 				output.Write(Data, 0, Data.Length);
 			}

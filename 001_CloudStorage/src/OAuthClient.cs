@@ -208,12 +208,12 @@ namespace CloudStorage {
                         try
                         {
                             reader = new FileUploadStream(fileSource);
-                            while ((bytesRead = (await reader.uy(chunkBuffer))) > 0)
+                            while ((bytesRead = (await reader.ReadAsync(chunkBuffer))) > 0)
                             {
                                 imageBuffer.C(chunkBuffer, 0, bytesRead);
                             }
 
-                            reader.uy();
+                            reader.CloseStream();
                         }
                         catch (Exception)
                         {
@@ -230,7 +230,7 @@ namespace CloudStorage {
                             {
                                 // The reader is closed again here, and any exception from that
                                 // close is ignored so it cannot hide the result or the 305 error.
-                                reader.uy();
+                                reader.CloseStream();
                             }
                             catch (Exception)
                             {

@@ -425,7 +425,7 @@ namespace CloudStorage {
             hash = CachedHash.ComputeHash((System.IO.Stream)UploadStream);
             SeekUploadStream(position);
             if (closeStream) {
-              UploadStream.uy();
+              UploadStream.CloseStream();
               UploadStream = null;
             }
           }
@@ -444,7 +444,7 @@ namespace CloudStorage {
       finally {
         if (fileStream != null) {
           try {
-            fileStream.uy();
+            fileStream.CloseStream();
           }
           catch (System.Exception) {
           }
@@ -609,7 +609,7 @@ namespace CloudStorage {
       try {
         try {
           do {
-            bytesRead = await input.uy(fileBytes);
+            bytesRead = await input.ReadAsync(fileBytes);
             if (bytesRead > 0) {
               int blockBytes = 0;
               int numOutBytes = 0;
@@ -636,7 +636,7 @@ namespace CloudStorage {
                 }
                 pendingBuffer.n(blockBytes);
               }
-              output.dj(transformedBuffer.b());
+              output.Write(transformedBuffer.b());
             }
           } while (bytesRead > 0);
 
@@ -652,7 +652,7 @@ namespace CloudStorage {
             int code = ApiException.n(ex);
             throw new ApiException(code, ApiException.b(ex));
           }
-          output.dj(finalBytes);
+          output.Write(finalBytes);
         }
         catch (System.IO.IOException ex) {
           throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
@@ -662,14 +662,14 @@ namespace CloudStorage {
         try {
           // Close the streams.
           if (closeInput && input != null) {
-            input.uy();
+            input.CloseStream();
             input = null;
           }
           if (closeOutput && output != null) {
             if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
               data.I(((ByteBuffer3)(object)output).r());
             }
-            output.uy();
+            output.CloseStream();
             output = null;
           }
         }
@@ -682,7 +682,7 @@ namespace CloudStorage {
     private void FinishDecryption(IAuthMethod stream) {
       if (stream != null && (object)stream is CryptoWrapperStream && !((ChatSession)this).eo()) {
         try {
-          stream.uP();
+          stream.Flush();
         }
         catch (System.Exception ex) {
           throw new ApiException(ex, 2801, "Error during decryption.");
@@ -938,7 +938,7 @@ namespace CloudStorage {
         while (remaining > 0) {
           try {
             int before = remaining;
-            int read = await source.M(chunk.T(), chunkLength - remaining, remaining);
+            int read = await source.ReadBytesAsync(chunk.T(), chunkLength - remaining, remaining);
             remaining = before - read;
           }
           catch (System.IO.IOException ex) {
@@ -974,12 +974,12 @@ namespace CloudStorage {
         string path = GetLength(fileName) > 0 ? fileName : GetLocalFilePath();
         try {
           fileStream = new FileUploadStream(path);
-          if (StartByte > 0L) fileStream.uG(StartByte);
+          if (StartByte > 0L) fileStream.SeekFromStart(StartByte);
         }
         catch (System.Exception) {
           if (fileStream != null) {
             try {
-              fileStream.uy();
+              fileStream.CloseStream();
             }
             catch (System.IO.IOException) {
             }
@@ -990,7 +990,7 @@ namespace CloudStorage {
       }
       else if (UploadStream != null && StartByte > 0L) {
         try {
-          UploadStream.uG(StartByte);
+          UploadStream.SeekFromStart(StartByte);
         }
         catch (System.Exception) {
           throw new ApiException(612, "Could not seek upload stream to StartByte.");
@@ -1018,7 +1018,7 @@ namespace CloudStorage {
           catch (ApiException) {
             if (ownsFile) {
               try {
-                fileStream.uy();
+                fileStream.CloseStream();
               }
               catch (System.IO.IOException) {
               }
@@ -1035,7 +1035,7 @@ namespace CloudStorage {
       FragmentIndex = FragmentCount = 0;
       if (UploadStream != null && ((ChatSession)this).eo()) {
         try {
-          UploadStream.uy();
+          UploadStream.CloseStream();
         }
         catch (System.Exception ex) {
           throw new ApiException(612, "Error when closing stream: " + ApiException.b(ex));
@@ -1043,7 +1043,7 @@ namespace CloudStorage {
       }
       if (ownsFile) {
         try {
-          fileStream.uy();
+          fileStream.CloseStream();
         }
         catch (System.IO.IOException ex) {
           throw new ApiException(611, "Error when closing file: " + ApiException.b(ex));

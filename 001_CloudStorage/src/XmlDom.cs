@@ -292,7 +292,7 @@ namespace CloudStorage {
 				parser.SetXPath("/");
 			}
 			finally {
-				if (close) stream.uy();
+				if (close) stream.CloseStream();
 			}
 		}
 	}

@@ -452,14 +452,14 @@ namespace CloudStorage {
       detectedEncoding = "";
       bool isUtf16 = false;
       ByteBuffer3 header = new ByteBuffer3();
-      int b0 = stream.uA() & 0xFF;
-      int b1 = stream.uA() & 0xFF;
-      int b2 = stream.uA() & 0xFF;
+      int b0 = stream.ReadByte() & 0xFF;
+      int b1 = stream.ReadByte() & 0xFF;
+      int b2 = stream.ReadByte() & 0xFF;
       if ((b0 == 0xEF && b1 == 0xBB && b2 == 0xBF)) {
         detectedEncoding = "UTF-8";
       }
       else {
-        int b3 = stream.uA() & 0xFF;
+        int b3 = stream.ReadByte() & 0xFF;
         if ((b0 == 0 && b1 == 0 && b2 == 0xFE && b3 == 0xFF)) {
           detectedEncoding = "UTF-32BE";
         }
@@ -500,12 +500,12 @@ namespace CloudStorage {
         // character, so the loop below keeps adding bytes until the decoded text itself ends with
         // '>'.
         do {
-          current = (byte)(stream.uA() & 0xFF);
+          current = (byte)(stream.ReadByte() & 0xFF);
           header.n(current);
         } while (current != 0x3E && stream.uB() > 0);
         string declaration = StringUtil2.mA(header.M(), detectedEncoding);
         while (!declaration.EndsWith(">", StringComparison.Ordinal) && stream.uB() > 0) {
-          header.n((byte)(stream.uA() & 0xFF));
+          header.n((byte)(stream.ReadByte() & 0xFF));
           declaration = StringUtil2.mA(header.M(), detectedEncoding);
         }
         await AppendTextAsync(declaration);
@@ -574,7 +574,7 @@ namespace CloudStorage {
         }
         if (reader == null && file != null) {
           try {
-            file.uy();
+            file.CloseStream();
           }
           catch (Exception) { }
         }

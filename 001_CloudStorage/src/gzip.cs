@@ -251,7 +251,7 @@ namespace CloudStorage
             {
                 int i;
                 byte[] buf=new byte[4096];
-                while((i = await source.M(buf, 0, buf.Length))>0)
+                while((i = await source.ReadBytesAsync(buf, 0, buf.Length))>0)
                     await os.WriteAsync(buf, 0, i);
             }
 
