@@ -525,20 +525,20 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer url = new TextBuffer();
       BuildApiUrl("b2_finish_large_file", url);
       ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       this.WriteRaw("fileId", multipartFileId);
-      HeaderWriter.K("partSha1Array");
-      HeaderWriter.jM();
+      HeaderWriter.SetNextName("partSha1Array");
+      HeaderWriter.BeginArray();
       B2PartInfo part = null;
       // The SHA1 values are written in the order the parts were listed.
       for (int i = 0; i < partList.Count; i++) 
       {
         part = (B2PartInfo)partList[i];
-        HeaderWriter.b(part.x(), 2);
+        HeaderWriter.WriteValue(part.x(), 2);
       }
-      HeaderWriter.jV();
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndArray();
+      HeaderWriter.EndObject();
+      a(url.GetText(), 2, HeaderWriter.GetOutput());
     }
     finally
     {
@@ -558,7 +558,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_file", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("sourceFileId", srcFileId);
     WriteStringField("destinationBucketId", destBucketId, 2);
     this.WriteRaw("fileName", destFileName);
@@ -578,8 +578,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       this.WriteRaw("metadataDirective", "COPY");
     }
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -596,13 +596,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_part", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("sourceFileId", srcFileId);
     this.WriteRaw("largeFileId", multipartFileId);
     WriteInt("partNumber", partNumber);
     WriteStringField("range", base.R.GetText(), 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -620,7 +620,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_create_key", url);
     J(capabilities, ",", capabilityList);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteArray("capabilities", capabilityList, 2);
     this.WriteRaw("keyName", keyName);
@@ -631,8 +631,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     WriteStringField("bucketId", allowedBucketId, 2);
     WriteStringField("namePrefix", allowedPrefix, 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/applicationKeyId");
     rdf.Set(base.NodeText());
@@ -656,13 +656,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_create_bucket", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteRaw("bucketName", bucketName);
     this.WriteRaw("bucketType", bucketType);
     this.WriteFileInfo("bucketInfo", false);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/bucketId");
     return base.NodeText();
@@ -1003,13 +1003,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_start_large_file", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("bucketId", bucketId);
     this.WriteRaw("fileName", fileName);
     this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
     this.WriteFileInfo("fileInfo", false);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -1029,7 +1029,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_update_bucket", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteRaw("bucketId", bucketId);
     WriteStringField("bucketType", bucketType, 2);
@@ -1042,8 +1042,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       WriteLong("ifRevisionIs", this.ifRevision.ToLong());
     }
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -1147,8 +1147,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // A fileInfo or bucketInfo field with nothing in it is left out of the request entirely.
     if (!always && metadata.Count == 0 && !includeModifiedTime) return;
-    HeaderWriter.K(fieldName);
-    HeaderWriter.jf();
+    HeaderWriter.SetNextName(fieldName);
+    HeaderWriter.BeginObject();
     if (includeModifiedTime)
     {
       this.WriteRaw("src_last_modified_millis", clientModifiedTime.GetText());
@@ -1160,7 +1160,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       entry = (FileInfoEntry)metadata[i];
       this.WriteRaw(entry.g(), entry.v());
     }
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
   }
 
 //Private Methods...
@@ -2046,9 +2046,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.ResetContentWriter();
     try 
     {
-      base.ContentWriter.I(response.GetText());
-      base.ContentWriter.jI();
-      base.ContentWriter.M("/json/code");
+      base.ContentWriter.AppendInput(response.GetText());
+      base.ContentWriter.Parse();
+      base.ContentWriter.SelectPath("/json/code");
       message.Format("Server Error [%s]", new object[]{base.NodeText()});
       if (base.PathExists("/json/message") && !IsNull()) 
       {

@@ -420,21 +420,21 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // giving "rename" or "fail", not the "replace" value UpdateConflictBehavior can produce.
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", renameIfExists ? "rename" : "fail", 2);
-    HeaderWriter.U("name", folderName, 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", renameIfExists ? "rename" : "fail", 2);
+    HeaderWriter.WriteProperty("name", folderName, 2);
     // fileSystemInfo is written only when at least one client time is set. A blank field inside it
     // is left to WriteStringField.
     if (clientCreatedTime.Length() > 0 || clientModifiedTime.Length() > 0) {
-      HeaderWriter.K("fileSystemInfo");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("fileSystemInfo");
+      HeaderWriter.BeginObject();
       WriteStringField("createdDateTime", clientCreatedTime.GetText(), 2);
       WriteStringField("lastModifiedDateTime", clientModifiedTime.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
     }
-    HeaderWriter.U("folder", "{}", 0);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.WriteProperty("folder", "{}", 0);
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/id");
     return base.NodeText();
   }
@@ -444,11 +444,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("createLink", "", url);
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("type", viewOnly ? "view" : "edit", 2);
-    HeaderWriter.U("scope", createLinkScope.GetText(), 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("type", viewOnly ? "view" : "edit", 2);
+    HeaderWriter.WriteProperty("scope", createLinkScope.GetText(), 2);
+    HeaderWriter.EndObject();
+    a(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/link/webUrl");
     return base.NodeText();
   }
@@ -768,8 +768,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildSelectedItemUrl(copy ? "copy" : "", "", url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", this.conflictBehavior.GetText(), 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", this.conflictBehavior.GetText(), 2);
     if (copy) {
       WriteStringField("name", newName, 2);
     }
@@ -777,10 +777,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       TextBuffer savedDriveId = new TextBuffer();
       TextBuffer parentRef = new TextBuffer();
       parentRef.Set(targetParentId);
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
       if (copy && this.copyToDrive.Length() > 0) {
-        HeaderWriter.U("driveId", this.copyToDrive.GetText(), 2);
+        HeaderWriter.WriteProperty("driveId", this.copyToDrive.GetText(), 2);
         // ResolveRootId builds its URL from driveId, so the target drive is swapped in briefly to
         // resolve "root" there. The original value is restored even if the lookup throws.
         savedDriveId.Set(driveId.GetText());
@@ -793,14 +793,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         if (copy && this.copyToDrive.Length() > 0) driveId.Set(savedDriveId.GetText());
       }
 
-      HeaderWriter.U("id", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     }
 
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), copy ? 2 : 7, HeaderWriter.I());
+      a(url.GetText(), copy ? 2 : 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1094,10 +1094,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   private void ParseUploadStatus() {
     TextBuffer range = new TextBuffer();
-    base.ContentWriter.M("/json/expirationDateTime");
-    uploadExpDate.Set(base.ContentWriter.n());
-    base.ContentWriter.M("/json/nextExpectedRanges/[1]");
-    range.Set(base.ContentWriter.n());
+    base.ContentWriter.SelectPath("/json/expirationDateTime");
+    uploadExpDate.Set(base.ContentWriter.GetText());
+    base.ContentWriter.SelectPath("/json/nextExpectedRanges/[1]");
+    range.Set(base.ContentWriter.GetText());
     int dash = range.IndexOf('-');
     // nextExpectedRanges looks like "start-" or "start-end". The start offset becomes the resume
     // position, e.g. "327680-" gives 327680. A leading dash or no dash at all is rejected.
@@ -1134,27 +1134,27 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     else BuildItemUrl("createUploadSession", "", item.pj(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.K("item");
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.SetNextName("item");
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
     if (isNew) {
-      HeaderWriter.U("name", item.pv(), 2);
+      HeaderWriter.WriteProperty("name", item.pv(), 2);
       if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
-        HeaderWriter.K("fileSystemInfo");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("fileSystemInfo");
+        HeaderWriter.BeginObject();
         WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
         WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
 
     }
 
-    HeaderWriter.jR();
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 2, HeaderWriter.I());
+      a(url.GetText(), 2, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1256,38 +1256,38 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildItemUrl("", item.Z(), item.pj(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-    HeaderWriter.U("name", item.pv(), 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
+    HeaderWriter.WriteProperty("name", item.pv(), 2);
     WriteStringField("description", item.U(), 2);
     parentRef.Set(item.pc());
     ResolveRootId(parentRef);
     if (parentRef.Length() > 0) {
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
-      HeaderWriter.U("id", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
+      HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     } else if (GetLength(item.pa()) > 0) {
       parentRef.Set("/drive/root:");
       parentRef.Append(item.pa());
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
-      HeaderWriter.U("path", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
+      HeaderWriter.WriteProperty("path", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     }
 
     if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
-      HeaderWriter.K("fileSystemInfo");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("fileSystemInfo");
+      HeaderWriter.BeginObject();
       WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
       WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
     }
 
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 7, HeaderWriter.I());
+      a(url.GetText(), 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1447,8 +1447,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer message = new TextBuffer();
     base.ResetContentWriter();
     try {
-      base.ContentWriter.I(response.GetText());
-      base.ContentWriter.jI();
+      base.ContentWriter.AppendInput(response.GetText());
+      base.ContentWriter.Parse();
       message.Set("Server Error");
       if (base.PathExists("/json/error/code")) {
         message.AppendFormat(" [%s]: ", base.NodeText());
@@ -1456,8 +1456,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         message.Append(": ");
       }
 
-      base.ContentWriter.M("/json/error/message");
-      message.Append(base.ContentWriter.n());
+      base.ContentWriter.SelectPath("/json/error/message");
+      message.Append(base.ContentWriter.GetText());
     } catch (System.Exception) {
       message.Append(response.GetText());
     }

@@ -448,11 +448,11 @@ namespace CloudStorage {
       NormalizeResourcePath("NewFolderPath", folderPath, true, true, false, false, false, path);
       ResolveIdPath(path);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteBool("autorename", renameIfExists);
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.GetOutput());
       SetPath("/json/metadata/id");
       return NodeText();
     }
@@ -466,19 +466,19 @@ namespace CloudStorage {
       if (createLinkVisibility == 2 && createLinkPassword.Length() == 0) throw new ServiceException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
 
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
-      HeaderWriter.K("settings");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("settings");
+      HeaderWriter.BeginObject();
 
       VisibilityToString(createLinkVisibility, path);
       WriteRaw("requested_visibility", path.GetText());
       path.Set(createLinkVisibility == 2 ? createLinkPassword.GetText() : "");
       WriteStringField("link_password", path.GetText(), 2);
       WriteStringField("expires", createLinkExpiration.GetText(), 2);
-      HeaderWriter.jR();
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      HeaderWriter.EndObject();
+      a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.GetOutput());
       SetPath("/json/url");
       return NodeText();
     }
@@ -487,11 +487,11 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("Resource", resource, true, true, true, false, false, path);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteStringField("parent_rev", revisionId.GetText(), 2);
-      HeaderWriter.jR();
-      a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.GetOutput());
     }
 
     public void DownloadResource(string resource) {
@@ -505,7 +505,7 @@ namespace CloudStorage {
       if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
       var isExport = (!isFolder && GetLength(metadata.a()) > 0);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       if (!isFolder && downloadType == 1) {
         ThumbnailFormatToString(thumbnailFormat, path);
@@ -515,8 +515,8 @@ namespace CloudStorage {
         ThumbnailSizeToString(thumbnailSize, path);
         WriteRaw("size", path.GetText());
       }
-      HeaderWriter.jR();
-      Jm("arg", HeaderWriter.I());
+      HeaderWriter.EndObject();
+      Jm("arg", HeaderWriter.GetOutput());
       if (isFolder) {
         DownloadFrom("https://content.dropboxapi.com/2/files/download_zip", false);
       }
@@ -579,7 +579,7 @@ namespace CloudStorage {
       // WaitForChanges and by later listings.
       url.Append("/get_latest_cursor");
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteBool("recursive", recurseSubfolders);
       WriteBool("include_deleted", includeDeleted);
@@ -587,8 +587,8 @@ namespace CloudStorage {
       if (maxResults > 0) {
         WriteInt("limit", maxResults);
       }
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a(url.GetText(), 2, HeaderWriter.GetOutput());
       // Setting the marker also clears any list cursor left by an earlier paged listing.
       SetChangeMarker(PathExists("/json/cursor") ? NodeText() : "");
     }
@@ -626,19 +626,19 @@ namespace CloudStorage {
       NormalizeResourcePath("Resource", resource, true, true, true, false, true, path);
       base.ResetHeaderWriter();
       if (sharedLinksCursor.Length() > 0) {
-        HeaderWriter.jf();
+        HeaderWriter.BeginObject();
         WriteRaw("cursor", sharedLinksCursor.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else if (path.Length() > 0) {
-        HeaderWriter.jf();
+        HeaderWriter.BeginObject();
         WriteRaw("path", path.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else {
         omitContentType = true;
       }
-      a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.I());
+      a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
       if (base.m == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
@@ -664,11 +664,11 @@ namespace CloudStorage {
       // call takes the bare revision.
       revisionValue.RemoveStart(4);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("rev", revisionValue.GetText());
       WriteRaw("path", toPath.GetText());
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.GetOutput());
       SetPath("/json/id");
       return NodeText();
     }
@@ -676,10 +676,10 @@ namespace CloudStorage {
     public void RevokeSharedLink(string sharedLink) {
       JB(sharedLink, "Invalid value provided for SharedLink.");
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("url", sharedLink);
-      HeaderWriter.jR();
-      SendTextRequest("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.I(), false);
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.GetOutput(), false);
     }
 
     public void SearchResources(string folder, string query) {
@@ -738,10 +738,10 @@ namespace CloudStorage {
       if (changeMarker.Length() == 0) throw new ServiceException(202, "NextChangeMarker must be populated before calling this method.");
 
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("cursor", changeMarker.GetText());
       WriteInt("timeout", timeout);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
       var changed = false;
       var previousTimeout = ((ITimeoutSettings)this).C();
       try {
@@ -752,7 +752,7 @@ namespace CloudStorage {
         // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
         // this one request only.
         omitAuthorization = true;
-        a("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.I());
+        a("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.GetOutput());
         changed = (PathExists("/json/changes") && IsTrue());
       }
       finally {
@@ -763,29 +763,29 @@ namespace CloudStorage {
 
     private void BuildUploadArgs(string path, string mode, long length, TextBuffer result) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
       // after the fields closes the extra commit object.
       if (length > 0L && rcv) {
         if (uploadSessionId.Length() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
 
-        HeaderWriter.K("cursor");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("cursor");
+        HeaderWriter.BeginObject();
         WriteRaw("session_id", uploadSessionId.GetText());
         WriteLong("offset", length);
-        HeaderWriter.jR();
-        HeaderWriter.K("commit");
-        HeaderWriter.jf();
+        HeaderWriter.EndObject();
+        HeaderWriter.SetNextName("commit");
+        HeaderWriter.BeginObject();
       }
       WriteRaw("path", path);
       // The update mode has to be an object that carries the revision to update from. The add and
       // overwrite modes are sent as plain strings.
       if (Compare(mode, "update") == 0) {
-        HeaderWriter.K("mode");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("mode");
+        HeaderWriter.BeginObject();
         WriteRaw(".tag", mode);
         WriteRaw("update", revisionId.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else {
         WriteRaw("mode", mode);
@@ -795,11 +795,11 @@ namespace CloudStorage {
       // format. If either value is empty, the time is passed through unchanged.
       WriteStringField("client_modified", ConvertDate(clientModifiedTime.GetText(), dateFormat.GetText(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
       WriteBool("mute", muteFileUploads);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
       if (length > 0L && rcv) {
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
-      result.Set(HeaderWriter.I());
+      result.Set(HeaderWriter.GetOutput());
     }
 
     private void NormalizeResourcePath(string parameterName, string value, bool allowPath, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer result) {
@@ -830,14 +830,14 @@ namespace CloudStorage {
 
     private void CopyOrMove(string fromPath, string toPath, bool copy) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("from_path", fromPath);
       WriteRaw("to_path", toPath);
       WriteBool("autorename", renameIfExists);
       WriteBool((copy ? "allow_shared_folder" : "allow_ownership_transfer"), (copy ? allowCopySharedFolders : allowOwnershipTransfers));
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
 
-      a((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.I());
+      a((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.GetOutput());
     }
 
     private void DownloadFrom(string url, bool directDownload) {
@@ -959,11 +959,11 @@ namespace CloudStorage {
 
     protected internal void GetMetadata(string path, ResourceMetadata result) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path);
       WriteBool("include_deleted", includeDeleted);
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.GetOutput());
       ParseResource("/json", result);
     }
 
@@ -1044,7 +1044,7 @@ namespace CloudStorage {
       var value = new TextBuffer();
       var continuing = false;
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       switch (operation) {
         case 0:
         case 1:
@@ -1097,8 +1097,8 @@ namespace CloudStorage {
             var items = new StringList();
             url.Set("https://api.dropboxapi.com/2/files/search_v2");
             WriteRaw("query", query);
-            HeaderWriter.K("options");
-            HeaderWriter.jf();
+            HeaderWriter.SetNextName("options");
+            HeaderWriter.BeginObject();
             WriteStringField("path", path, 2);
             SearchModeToString(searchMode, value);
             WriteRaw("file_status", value.GetText());
@@ -1110,12 +1110,12 @@ namespace CloudStorage {
             if (maxSearchResults > 0) {
               WriteInt("max_results", maxSearchResults);
             }
-            HeaderWriter.jR();
+            HeaderWriter.EndObject();
           }
           break;
       }
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      a(url.GetText(), 2, HeaderWriter.GetOutput());
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
@@ -1557,9 +1557,9 @@ namespace CloudStorage {
       var message = new TextBuffer();
       base.ResetContentWriter();
       try {
-        base.ContentWriter.I(response.GetText());
-        base.ContentWriter.jI();
-        base.ContentWriter.M("/json/error/.tag");
+        base.ContentWriter.AppendInput(response.GetText());
+        base.ContentWriter.Parse();
+        base.ContentWriter.SelectPath("/json/error/.tag");
         message.Format("Server Error [%s]", NodeText());
         if (PathExists("/json/user_message")) {
           message.AppendFormat(": %s", NodeText());

@@ -14,9 +14,9 @@ namespace CloudStorage {
 		internal readonly List<JsonTreeNode> Children = new List<JsonTreeNode>();
 		internal JsonTreeNode(string name, char kind) { Name = name; Kind = kind; }
 		/// <summary>The name ("json" for the document, the member name, or "[i]" for an array item).</summary>
-		public string p() { return Name; }
+		public string GetName() { return Name; }
 		/// <summary>The text: a string unquoted, a number, true, false or null as written, an object or array as JSON.</summary>
-		public string Z() { return Kind == 's' || Kind == 'n' ? Text : Raw; }
+		public string GetText() { return Kind == 's' || Kind == 'n' ? Text : Raw; }
 	}
 
 	/// <summary>The sync family's JSON component: a writer that builds a request body (objects, arrays, typed
@@ -37,11 +37,10 @@ namespace CloudStorage {
 		public JsonComponent(object owner, object context) { this.owner = owner; this.context = context; }
 
 		/// <summary>Back to an empty writer and reader.</summary>
-		public void jj() { output.Clear(); first.Clear(); pendingName = null; input.Clear(); root = current = null; }
-		public void x(bool value) { buildTree = value; }
-		public void H(int mode) { valueMode = mode; }
-		public bool jx() { return buildTree; }
-		public void C(bool value) { buildTree = value; }
+		public void Reset() { output.Clear(); first.Clear(); pendingName = null; input.Clear(); root = current = null; }
+		public void SetBuildTree(bool value) { buildTree = value; }
+		public void SetValueMode(int mode) { valueMode = mode; }
+		public bool GetBuildTree() { return buildTree; }
 
 		// ---- writer ----
 		private void Separator() {
@@ -49,17 +48,15 @@ namespace CloudStorage {
 			if (pendingName != null) { output.Append(Quote(pendingName)).Append(':'); pendingName = null; }
 		}
 		/// <summary>The name of the next object or array.</summary>
-		public void K(string name) { pendingName = name; }
-		public void jf() { Separator(); output.Append('{'); first.Push(true); }
-		public void BeginObject() { jf(); }
-		public void jR() { output.Append('}'); if (first.Count > 0) first.Pop(); }
-		public void EndObject() { jR(); }
-		public void jM() { Separator(); output.Append('['); first.Push(true); }
-		public void jV() { output.Append(']'); if (first.Count > 0) first.Pop(); }
-		public void U(string name, string value, int type) { pendingName = name; Separator(); output.Append(Value(value, type)); }
-		public void b(string value, int type) { Separator(); output.Append(Value(value, type)); }
+		public void SetNextName(string name) { pendingName = name; }
+		public void BeginObject() { Separator(); output.Append('{'); first.Push(true); }
+		public void EndObject() { output.Append('}'); if (first.Count > 0) first.Pop(); }
+		public void BeginArray() { Separator(); output.Append('['); first.Push(true); }
+		public void EndArray() { output.Append(']'); if (first.Count > 0) first.Pop(); }
+		public void WriteProperty(string name, string value, int type) { pendingName = name; Separator(); output.Append(Value(value, type)); }
+		public void WriteValue(string value, int type) { Separator(); output.Append(Value(value, type)); }
 		/// <summary>The JSON written so far.</summary>
-		public string I() { return output.ToString(); }
+		public string GetOutput() { return output.ToString(); }
 		private static string Value(string value, int type) {
 			switch (type) {
 				case 2: return Quote(value ?? "");
@@ -85,10 +82,10 @@ namespace CloudStorage {
 		}
 
 		// ---- reader ----
-		public void I(string json) { input.Append(json); }
+		public void AppendInput(string json) { input.Append(json); }
 		public void Load(string json) { input.Clear(); input.Append(json); }
 		/// <summary>Parses the input into the tree; the current node is the document.</summary>
-		public void jI() {
+		public void Parse() {
 			text = input.ToString();
 			pos = 0;
 			JsonTreeNode doc = Read("json");
@@ -96,7 +93,6 @@ namespace CloudStorage {
 			if (pos < text.Length) throw new ServiceException(303, "Invalid JSON: unexpected text at offset " + pos + ".");
 			root = current = doc;
 		}
-		public void Parse() { jI(); }
 
 		private JsonTreeNode Find(string path) {
 			if (root == null || string.IsNullOrEmpty(path)) return null;
@@ -124,33 +120,31 @@ namespace CloudStorage {
 			return node;
 		}
 		/// <summary>Moves to the node at path; throws when there is none.</summary>
-		public void M(string path) {
+		public void SelectPath(string path) {
 			if (root == null) throw new ServiceException(210, "No JSON document has been parsed.");
 			JsonTreeNode node = Find(path);
 			if (node == null) throw new ServiceException(207, "Invalid JSON path: " + path);
 			current = node;
 		}
-		public void SelectPath(string path) { M(path); }
 		/// <summary>Moves to path when it exists.</summary>
-		public bool T(string path) { JsonTreeNode node = Find(path); if (node == null) return false; current = node; return true; }
+		public bool TrySelectPath(string path) { JsonTreeNode node = Find(path); if (node == null) return false; current = node; return true; }
 		/// <summary>True when path names a node (the current node stays).</summary>
-		public bool p(string path) { return Find(path) != null; }
+		public bool HasPath(string path) { return Find(path) != null; }
 		/// <summary>The current node's path.</summary>
-		public string p() {
+		public string GetPath() {
 			if (current == null) return "";
 			string path = "";
 			for (JsonTreeNode n = current; n != null; n = n.Parent)
 				path = "/" + (n.Parent != null && n.Parent.Kind == 'a' ? "[" + (n.Parent.Children.IndexOf(n) + 1) + "]" : n.Name) + path;
 			return path;
 		}
-		public ObjectList M() { ObjectList list = new ObjectList(); if (current != null) foreach (JsonTreeNode c in current.Children) list.Add(c); return list; }
-		public int H() { return current == null ? 0 : current.Children.Count; }
-		public string C() { return current == null ? "" : current.Name; }
+		public ObjectList GetChildren() { ObjectList list = new ObjectList(); if (current != null) foreach (JsonTreeNode c in current.Children) list.Add(c); return list; }
+		public int GetChildCount() { return current == null ? 0 : current.Children.Count; }
+		public string GetName() { return current == null ? "" : current.Name; }
 		/// <summary>The parent's name.</summary>
-		public string a() { return current == null || current.Parent == null ? "" : current.Parent.Name; }
-		public string T() { return current == null ? "" : current.Raw; }
-		public string n() { return current == null ? "" : current.Z(); }
-		public string GetText() { return n(); }
+		public string GetParentName() { return current == null || current.Parent == null ? "" : current.Parent.Name; }
+		public string GetRaw() { return current == null ? "" : current.Raw; }
+		public string GetText() { return current == null ? "" : current.GetText(); }
 
 		private void Skip() { while (pos < text.Length && char.IsWhiteSpace(text[pos])) pos++; }
 		private void Expect(char c) {

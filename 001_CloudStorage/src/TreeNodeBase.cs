@@ -21,35 +21,35 @@ namespace CloudStorage {
 		}
 
 		public ObjectList ChildNodes() {
-			return ContentWriter.M();
+			return ContentWriter.GetChildren();
 		}
 
 		public int ChildCount() {
-			return ContentWriter.H();
+			return ContentWriter.GetChildCount();
 		}
 
 		public string ElementName() {
-			return ContentWriter.C();
+			return ContentWriter.GetName();
 		}
 
 		public string ParentNode() {
-			return ContentWriter.a();
+			return ContentWriter.GetParentName();
 		}
 
 		public string NodePath() {
-			return ContentWriter.p();
+			return ContentWriter.GetPath();
 		}
 
 		public void SetPath(string path) {
-			ContentWriter.M(path);
+			ContentWriter.SelectPath(path);
 		}
 
 		public string SubTree() {
-			return ContentWriter.T();
+			return ContentWriter.GetRaw();
 		}
 
 		public string NodeText() {
-			return ContentWriter.n();
+			return ContentWriter.GetText();
 		}
 
 		public override void ResetRequest() {
@@ -64,12 +64,12 @@ namespace CloudStorage {
 				if (setting.IsGet()) {
 					int index = setting.getIndex();
 					// An out-of-range index returns an empty string instead of throwing.
-					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).p();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).GetName();
 				}
 			} else if (setting.Is("XChildXText")) {
 				if (setting.IsGet()) {
 					int index = setting.getIndex();
-					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).Z();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).GetText();
 				}
 			} else if (setting.Is("XElement")) {
 				if (setting.IsGet()) return ElementName();
@@ -103,28 +103,28 @@ namespace CloudStorage {
 		{
 			this.ResetContentWriter();
 			if (content.Length() == 0) return;
-			ContentWriter.I(content.GetText());
-			ContentWriter.jI();
-			ContentWriter.M("/json");
+			ContentWriter.AppendInput(content.GetText());
+			ContentWriter.Parse();
+			ContentWriter.SelectPath("/json");
 		}
 
 
 		internal void ResetHeaderWriter() {
-			HeaderWriter.jj();
-			HeaderWriter.x(true);
-			HeaderWriter.H(3);
+			HeaderWriter.Reset();
+			HeaderWriter.SetBuildTree(true);
+			HeaderWriter.SetValueMode(3);
 		}
 
 		internal void WriteArray(string name, StringList values, int valueType) 
 		{
 			if ((name != null) && GetLength(name) > 0) {
-				HeaderWriter.K(name);
+				HeaderWriter.SetNextName(name);
 			}
-			HeaderWriter.jM();
+			HeaderWriter.BeginArray();
 			for (int i = 0; i < values.x(); i++) {
-				HeaderWriter.b(values.H(i), valueType);
+				HeaderWriter.WriteValue(values.H(i), valueType);
 			}
-			HeaderWriter.jV();
+			HeaderWriter.EndArray();
 		}
 
 		internal void WriteArrayIfAny(string name, StringList values, int valueType) 
@@ -138,7 +138,7 @@ namespace CloudStorage {
 
 		internal void WriteRaw(string name, string value) 
 		{
-			HeaderWriter.U(name, value, 2);
+			HeaderWriter.WriteProperty(name, value, 2);
 		}
 
 		internal void WriteStringField(string name, string value, int valueType) 
@@ -146,33 +146,33 @@ namespace CloudStorage {
 			// Skips the field when the name or value is null or empty, so empty strings never
 			// reach the body.
 			if (!((name != null) && GetLength(name) > 0 && (value != null)) || !(GetLength(value) > 0)) return;
-			HeaderWriter.U(name, value, valueType);
+			HeaderWriter.WriteProperty(name, value, valueType);
 		}
 
 		internal void WriteBool(string name, bool value) 
 		{
-			HeaderWriter.U(name, value ? "true" : "false", 4);
+			HeaderWriter.WriteProperty(name, value ? "true" : "false", 4);
 		}
 
 		internal void WriteInt(string name, int value) 
 		{
-			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+			HeaderWriter.WriteProperty(name, (value.ToString() ?? ""), 3);
 		}
 
 		internal void WriteLong(string name, long value) 
 		{
-			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+			HeaderWriter.WriteProperty(name, (value.ToString() ?? ""), 3);
 		}
 
 		internal void WriteNull(string name) 
 		{
-			HeaderWriter.U(name, "", 5);
+			HeaderWriter.WriteProperty(name, "", 5);
 		}
 
 		internal void ResetContentWriter() {
-			ContentWriter.jj();
-			ContentWriter.x(true);
-			ContentWriter.H(3);
+			ContentWriter.Reset();
+			ContentWriter.SetBuildTree(true);
+			ContentWriter.SetValueMode(3);
 		}
 
 		/// <summary>
@@ -181,14 +181,14 @@ namespace CloudStorage {
 		/// </summary>
 		internal void WriteChildValues(StringList values) {
 			values.I();
-			bool savedState = ContentWriter.jx();
+			bool savedState = ContentWriter.GetBuildTree();
 			try {
 				ObjectList nodes = ChildNodes();
 				for (int count = this.ChildCount(), i = 0; i < count; i++) {
-					values.q(((JsonTreeNode) nodes[i]).Z());
+					values.q(((JsonTreeNode) nodes[i]).GetText());
 				}
 			} finally {
-				ContentWriter.C(savedState);
+				ContentWriter.SetBuildTree(savedState);
 			}
 		}
 
@@ -228,7 +228,7 @@ namespace CloudStorage {
 		}
 
 		internal bool HasPath(string path) {
-			return ContentWriter.p(path);
+			return ContentWriter.HasPath(path);
 		}
 		internal bool TryGetValue(string path, TextBuffer value) {
 			return TryReadValue(path, false, value);
@@ -239,17 +239,17 @@ namespace CloudStorage {
 		/// not, so the cursor may be left moved.
 		/// </summary>
 		internal bool TryReadValue(string path, bool skipNull, TextBuffer value) {
-			string savedPath = ContentWriter.p();
+			string savedPath = ContentWriter.GetPath();
 			if (!PathExists(path) || skipNull && IsNull()) return false;
 			else {
-				value.Set(ContentWriter.n());
-				ContentWriter.M(savedPath);
+				value.Set(ContentWriter.GetText());
+				ContentWriter.SelectPath(savedPath);
 				return true;
 			}
 		}
 
 		internal bool PathExists(string path) {
-			return ContentWriter.T(path);
+			return ContentWriter.TrySelectPath(path);
 		}
 
 		internal bool PathExistsWithSuffix(string path, string suffix) {

@@ -597,9 +597,9 @@ namespace CloudStorage {
 			TextBuffer message = new TextBuffer();
 			ResetContentWriter();
 			try {
-				ContentWriter.I(response.GetText());
-				ContentWriter.jI();
-				ContentWriter.M("/json/RemoteException/exception");
+				ContentWriter.AppendInput(response.GetText());
+				ContentWriter.Parse();
+				ContentWriter.SelectPath("/json/RemoteException/exception");
 				message.Format("Server Error [%s]", new Object[] {
 					NodeText()
 				});
