@@ -69,9 +69,9 @@ namespace CloudStorage
             r();
             try
             {
-                due.p(response.GetText());
-                await due.LP();
-                due.C("/json/code");
+                JsonDocument.Load(response.GetText());
+                await JsonDocument.ParseAsync();
+                JsonDocument.SelectPath("/json/code");
                 log.Format("Server Error [%s]", new object[1]
                 {
                     GetResponseText()

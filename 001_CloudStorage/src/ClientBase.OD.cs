@@ -9,10 +9,9 @@ namespace CloudStorage {
 		private JsonBodyReader bodyReader;
 
 		/// <summary>The JSON request body, written by steps (over RequestJson).</summary>
-		protected internal JsonBodyWriter dud { get { return bodyWriter ?? (bodyWriter = new JsonBodyWriter(RequestJson)); } }
+		protected internal JsonBodyWriter JsonBody { get { return bodyWriter ?? (bodyWriter = new JsonBodyWriter(RequestJson)); } }
 		/// <summary>The JSON response reader (over ResponseJson).</summary>
-		protected internal JsonBodyReader due { get { return bodyReader ?? (bodyReader = new JsonBodyReader(ResponseJson)); } }
-		protected internal JsonBodyReader JsonDocument { get { return due; } }
+		protected internal JsonBodyReader JsonDocument { get { return bodyReader ?? (bodyReader = new JsonBodyReader(ResponseJson)); } }
 
 		/// <summary>True when the response JSON has a value at path; it is then selected.</summary>
 		public Task<bool> l(string path) {
@@ -72,8 +71,8 @@ namespace CloudStorage {
 		protected internal string eV() { return contentType2; }
 	}
 
-	/// <summary>Writes a JSON request body step by step: W(name) names the next object or array, Lq/LE open and
-	/// close an object, Lr/Ln an array; J writes a property, C and U an array item (text, raw JSON).</summary>
+	/// <summary>Writes a JSON request body step by step: WriteNameAsync names the next object or array, BeginObjectAsync/EndObjectAsync open and
+	/// close an object, BeginArrayAsync/EndArrayAsync an array; WritePropertyAsync writes a property, WriteItemAsync and WriteRawItemAsync an array item (text, raw JSON).</summary>
 	internal sealed class JsonBodyWriter {
 		private readonly JsonTextWriter writer;
 		private string pendingName;
@@ -85,31 +84,26 @@ namespace CloudStorage {
 			pendingName = null;
 			return name;
 		}
-		public Task W(string name) { pendingName = name; return Task.FromResult(0); }
-		public Task Lq() { writer.StartObject(TakeName()); return Task.FromResult(0); }
-		public Task LE() { writer.EndObject(); return Task.FromResult(0); }
-		public Task Lr() { writer.StartArray(TakeName()); return Task.FromResult(0); }
-		public Task Ln() { writer.EndArray(); return Task.FromResult(0); }
+		public Task WriteNameAsync(string name) { pendingName = name; return Task.FromResult(0); }
+		public Task BeginObjectAsync() { writer.StartObject(TakeName()); return Task.FromResult(0); }
+		public Task EndObjectAsync() { writer.EndObject(); return Task.FromResult(0); }
+		public Task BeginArrayAsync() { writer.StartArray(TakeName()); return Task.FromResult(0); }
+		public Task EndArrayAsync() { writer.EndArray(); return Task.FromResult(0); }
 		/// <summary>A property: type 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
-		public Task J(string name, string value, int type) {
+		public Task WritePropertyAsync(string name, string value, int type) {
 			if (type == 1) writer.Raw(name, value);
 			else if (type != 2 || !string.IsNullOrEmpty(value)) writer.String(name, value);
 			return Task.FromResult(0);
 		}
-		/// <summary>An array item (type as in J).</summary>
-		public Task C(string value, int type) { return J(null, value, type); }
+		/// <summary>An array item (type as in WritePropertyAsync).</summary>
+		public Task WriteItemAsync(string value, int type) { return WritePropertyAsync(null, value, type); }
 		/// <summary>An array item written as it is (JSON text).</summary>
-		public Task U(string json) { writer.Raw(null, json); return Task.FromResult(0); }
+		public Task WriteRawItemAsync(string json) { writer.Raw(null, json); return Task.FromResult(0); }
 		/// <summary>The body written so far.</summary>
-		public string r() { return writer.GetOutput(); }
-		public Task WriteStartObjectAsync() { return Lq(); }
-		public Task WriteEndObjectAsync() { return LE(); }
-		public Task BeginObjectAsync() { return Lq(); }
-		public Task EndObjectAsync() { return LE(); }
-		public Task BeginArrayAsync() { return Lr(); }
-		public Task EndArrayAsync() { return Ln(); }
-		public Task WriteNameAsync(string name) { return W(name); }
-		public Task WritePropertyNameAsync(string name) { return W(name); }
+		public string ToJson() { return writer.GetOutput(); }
+		public Task WriteStartObjectAsync() { return BeginObjectAsync(); }
+		public Task WriteEndObjectAsync() { return EndObjectAsync(); }
+		public Task WritePropertyNameAsync(string name) { return WriteNameAsync(name); }
 		/// <summary>A value under the pending name (or an array item): kind 3 written as it is (a number), else a string.</summary>
 		public Task WriteValueAsync(string value, int kind) {
 			string name = TakeName();
@@ -121,31 +115,27 @@ namespace CloudStorage {
 		public async Task WriteArrayAsync(string name, StringList2 values, int type) {
 			if (!string.IsNullOrEmpty(name)) pendingName = name;
 			if (type == 2 && values.U() == 0 && !string.IsNullOrEmpty(name)) { pendingName = null; return; }
-			await Lr();
-			for (int index = 0; index < values.U(); index++) await C(values.U(index), 0);
-			await Ln();
+			await BeginArrayAsync();
+			for (int index = 0; index < values.U(); index++) await WriteItemAsync(values.U(index), 0);
+			await EndArrayAsync();
 		}
-		public string ToJson() { return r(); }
-		public string GetText() { return r(); }
+		public string GetText() { return ToJson(); }
 	}
 
-	/// <summary>Reads a JSON text given by p() (LP parses it) and its values by path: C selects, Y gives the value,
-	/// M the selected node.</summary>
+	/// <summary>Reads a JSON text given by Load() (ParseAsync parses it) and its values by path: SelectPath selects, GetText gives the value,
+	/// GetNode the selected node.</summary>
 	internal sealed class JsonBodyReader {
 		private readonly XmlReader reader;
 		private string text = "";
 
 		public JsonBodyReader(XmlReader reader) { this.reader = reader; }
 
-		public void p(string value) { text = value ?? ""; }
-		public Task LP() { return reader.cM(text); }
-		public void C(string path) { reader.cY(path); }
-		public string Y() { return reader.GetXText(); }
-		public JsonNode M() { return reader.v; }
+		public void Load(string value) { text = value ?? ""; }
+		public Task ParseAsync() { return reader.cM(text); }
+		public void SelectPath(string path) { reader.cY(path); }
+		public string GetText() { return reader.GetXText(); }
+		public JsonNode GetNode() { return reader.v; }
 		/// <summary>Reads JSON (true).</summary>
 		public void e(bool json) { reader.b(json); }
-		public void Load(string value) { p(value); }
-		public Task ParseAsync() { return LP(); }
-		public void SelectPath(string path) { C(path); }
 	}
 }

@@ -16,8 +16,8 @@ namespace CloudStorage
       this.r();
       try
       {
-        this.due.p(response.GetText());
-        await this.due.LP();
+        this.JsonDocument.Load(response.GetText());
+        await this.JsonDocument.ParseAsync();
         message.Set("Server Error");
         if (await this.l("/json/error/code"))
           message.AppendFormat(" [%s]: ", new object[1]
@@ -26,8 +26,8 @@ namespace CloudStorage
           });
         else
           message.Append(": ");
-        this.due.C("/json/error/message");
-        message.Append(this.due.Y());
+        this.JsonDocument.SelectPath("/json/error/message");
+        message.Append(this.JsonDocument.GetText());
       }
       catch (Exception ex)
       {

@@ -314,34 +314,34 @@ namespace CloudStorage {
 					Owner.H("createUploadSession", "", Sink.pd(), requestBuffer);
 				Owner.Ij();
 				((ClientBase)Owner).K();
-				await Owner.dud.Lq();
-				await Owner.dud.W("item");
-				await Owner.dud.Lq();
+				await Owner.JsonBody.BeginObjectAsync();
+				await Owner.JsonBody.WriteNameAsync("item");
+				await Owner.JsonBody.BeginObjectAsync();
 				// Overwrite sessions use the configured conflict behaviour; all other sessions
 				// always send "replace".
-				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
+				await Owner.JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
 				if (isOverwrite)
 				{
-					await Owner.dud.J("name", Sink.pp(), 2);
+					await Owner.JsonBody.WritePropertyAsync("name", Sink.pp(), 2);
 					// The fileSystemInfo block is written only when at least one of the two
 					// timestamps is set.
 					if (Owner.eoo.Length() > 0 || Owner.eop.Length() > 0)
 					{
-						await Owner.dud.W("fileSystemInfo");
-						await Owner.dud.Lq();
+						await Owner.JsonBody.WriteNameAsync("fileSystemInfo");
+						await Owner.JsonBody.BeginObjectAsync();
 						await ((ClientBase)Owner).f("createdDateTime", Owner.eoo.GetText(), 2);
 						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.eop.GetText(), 2);
-						await Owner.dud.LE();
+						await Owner.JsonBody.EndObjectAsync();
 					}
 				}
-				await Owner.dud.LE();
-				await Owner.dud.LE();
+				await Owner.JsonBody.EndObjectAsync();
+				await Owner.JsonBody.EndObjectAsync();
 				// The header set is swapped only for this one request; the finally block restores
 				// the earlier value even if the request throws.
 				try
 				{
 					Owner.SetOtherHeaders(headerBuffer.GetText());
-					await Owner.T(requestBuffer.GetText(), 2, Owner.dud.r());
+					await Owner.T(requestBuffer.GetText(), 2, Owner.JsonBody.ToJson());
 				}
 				finally
 				{

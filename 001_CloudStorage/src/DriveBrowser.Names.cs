@@ -170,16 +170,16 @@ namespace CloudStorage {
 			X(copy ? "copy" : "", "", url);
 			Ij();
 			((ClientBase)this).K();
-			await dud.Lq();
-			await dud.W("parentReference");
-			await dud.Lq();
-			await dud.J("id", id.GetText(), 2);
-			await dud.LE();
-			await dud.J("name", newName, 2);
-			if (!copy) await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
+			await JsonBody.BeginObjectAsync();
+			await JsonBody.WriteNameAsync("parentReference");
+			await JsonBody.BeginObjectAsync();
+			await JsonBody.WritePropertyAsync("id", id.GetText(), 2);
+			await JsonBody.EndObjectAsync();
+			await JsonBody.WritePropertyAsync("name", newName, 2);
+			if (!copy) await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
 			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
-			await dud.LE();
-			await T(url.GetText(), copy ? 2 : 7, dud.r());
+			await JsonBody.EndObjectAsync();
+			await T(url.GetText(), copy ? 2 : 7, JsonBody.ToJson());
 			if (copy) j.Set(GetHeaderValue("Location"));
 		}
 

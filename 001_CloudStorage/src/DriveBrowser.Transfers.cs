@@ -100,46 +100,46 @@ namespace CloudStorage {
             H("", Item.g(), Item.pd(), responseBuffer);
             Ij();
             ((ClientBase)this).K();
-            await dud.Lq();
+            await JsonBody.BeginObjectAsync();
 
-            await dud.J("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-            await dud.J("name", Item.pp(), 2);
+            await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
+            await JsonBody.WritePropertyAsync("name", Item.pp(), 2);
             await ((ClientBase)this).f("description", Item.I(), 2);
             pathBuffer.Set(Item.pC());
             await cR(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
             // "/drive/root:" path reference.
             if (pathBuffer.Length() > 0) {
-                await dud.W("parentReference");
-                await dud.Lq();
+                await JsonBody.WriteNameAsync("parentReference");
+                await JsonBody.BeginObjectAsync();
 
-                await dud.J("id", pathBuffer.GetText(), 2);
-                await dud.LE();
+                await JsonBody.WritePropertyAsync("id", pathBuffer.GetText(), 2);
+                await JsonBody.EndObjectAsync();
                 
             }
             else if (GetLength(Item.pq()) > 0) {
                 pathBuffer.Set("/drive/root:");
                 pathBuffer.Append(Item.pq());
-                await dud.W("parentReference");
-                await dud.Lq();
-                await dud.J("path", pathBuffer.GetText(), 2);
-                await dud.LE();
+                await JsonBody.WriteNameAsync("parentReference");
+                await JsonBody.BeginObjectAsync();
+                await JsonBody.WritePropertyAsync("path", pathBuffer.GetText(), 2);
+                await JsonBody.EndObjectAsync();
 
             }
             // fileSystemInfo is written only when a created or modified timestamp was supplied.
             if (eoo.Length() > 0 || eop.Length() > 0) {
-                await dud.W("fileSystemInfo");
-                await dud.Lq();
+                await JsonBody.WriteNameAsync("fileSystemInfo");
+                await JsonBody.BeginObjectAsync();
 
                 await ((ClientBase)this).f("createdDateTime", eoo.GetText(), 2);
                 await ((ClientBase)this).f("lastModifiedDateTime", eop.GetText(), 2);
-                await dud.LE();
+                await JsonBody.EndObjectAsync();
 
             }
-            await dud.LE();
+            await JsonBody.EndObjectAsync();
             try {
                 SetOtherHeaders(headerBuffer.GetText());
-                await SendCommandAsync(responseBuffer.GetText(), 7, dud.r());
+                await SendCommandAsync(responseBuffer.GetText(), 7, JsonBody.ToJson());
             }
             finally {
                 // The previous extra headers are restored even if the request throws.

@@ -568,10 +568,10 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void ParseUploadResponse()
   {
       TextBuffer2 range = new TextBuffer2();
-      JsonDocument.C("/json/expirationDateTime");
-      expirationValue.Set(JsonDocument.Y());
-      JsonDocument.C("/json/nextExpectedRanges/[1]");
-      range.Set(JsonDocument.Y());
+      JsonDocument.SelectPath("/json/expirationDateTime");
+      expirationValue.Set(JsonDocument.GetText());
+      JsonDocument.SelectPath("/json/nextExpectedRanges/[1]");
+      range.Set(JsonDocument.GetText());
       int dash = range.IndexOf('-');
       // The dash must follow at least one digit. A missing dash, or a range starting with '-',
       // fails with 600.

@@ -7,64 +7,64 @@ namespace CloudStorage
     internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient {
         public async Task GetMetadataAsync(string path, UploadPlan options) {
             K();
-            await dud.Lq();
+            await JsonBody.BeginObjectAsync();
             await i("path", path);
             await R("include_deleted", ProgressAbsolute);
-            await dud.LE();
-            await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, dud.r());
+            await JsonBody.EndObjectAsync();
+            await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, JsonBody.ToJson());
             await LoadMetadataAsync("/json", options);
         }
 
         public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
             K();
-            await dud.Lq();
+            await JsonBody.BeginObjectAsync();
             await i("from_path", fromPath);
             await i("to_path", toPath);
             await R("autorename", dwh);
             // Both the flag name and the endpoint below depend on allowShared.
             await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
-            await dud.LE();
-            await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, dud.r());
+            await JsonBody.EndObjectAsync();
+            await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, JsonBody.ToJson());
         }
 
         public async Task CommitUploadSessionAsync(string folderPath, string cursor, long sinceTicks, TextBuffer2 buffer) {
             K();
-            await dud.Lq();
+            await JsonBody.BeginObjectAsync();
             // The cursor and commit objects are opened only when committing a session, and the
             // extra close further down must run under this same condition or the JSON body is left
             // unbalanced.
             if (sinceTicks > 0 && AutoCloseFlag) {
                 // Fail before anything is written when no session id is held.
                 if (h.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
-                await dud.W("cursor");
-                await dud.Lq();
+                await JsonBody.WriteNameAsync("cursor");
+                await JsonBody.BeginObjectAsync();
                 await i("session_id", h.GetText());
                 await m("offset", sinceTicks);
-                await dud.LE();
-                await dud.W("commit");
-                await dud.Lq();
+                await JsonBody.EndObjectAsync();
+                await JsonBody.WriteNameAsync("commit");
+                await JsonBody.BeginObjectAsync();
             };
             await i("path", folderPath);
             // Update mode is sent as an object with a .tag and the revision, while other modes are
             // a plain string.
             if (CompareNames(cursor, @"update") == 0) {
-                await dud.W("mode");
-                await dud.Lq();
+                await JsonBody.WriteNameAsync("mode");
+                await JsonBody.BeginObjectAsync();
                 await i(".tag", cursor);
                 await i("update", updateRevision.GetText());
-                await dud.LE();
+                await JsonBody.EndObjectAsync();
             } else {
                 await i("mode", cursor);
             };
             await R("autorename", dwh);
             await f("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
             await R("mute", muteFileUploads);
-            await dud.LE();
+            await JsonBody.EndObjectAsync();
             // Closes the commit object opened above, so the condition must match the earlier one.
             if (sinceTicks > 0 && AutoCloseFlag) {
-                await dud.LE();
+                await JsonBody.EndObjectAsync();
             };
-            buffer.Set(dud.r());
+            buffer.Set(JsonBody.ToJson());
         }
 
         public async Task UploadRangeAsync(string path, bool overwrite) {

@@ -16,7 +16,7 @@ namespace CloudStorage
             bool isContinuation = false;
 
             ((ClientBase)this).K();
-            await dud.Lq();
+            await JsonBody.BeginObjectAsync();
             switch (mode)
             {
                 case 0:
@@ -94,8 +94,8 @@ namespace CloudStorage
                             await i("query", query);
                             // Search filters go in a nested options object, closed before the
                             // outer body.
-                            await dud.W("options");
-                            await dud.Lq();
+                            await JsonBody.WriteNameAsync("options");
+                            await JsonBody.BeginObjectAsync();
                             await f("path", path, 2);
                             FormatEntryState(searchMode, modeText);
                             await i("file_status", modeText.GetText());
@@ -110,15 +110,15 @@ namespace CloudStorage
                             {
                                 await f("max_results", maxSearchResults);
                             }
-                            await dud.LE();
+                            await JsonBody.EndObjectAsync();
                         }
                         break;
                     }
             }
-            await dud.LE();
+            await JsonBody.EndObjectAsync();
             // Sends the JSON body built above as a POST to the chosen endpoint; the body object is
             // closed just before.
-            await T(url.GetText(), 2, dud.r());
+            await T(url.GetText(), 2, JsonBody.ToJson());
             // Prior results are kept only when the same mode ran last and this call is a
             // continuation, so continued pages accumulate; any fresh listing or mode switch starts
             // from an empty collection.

@@ -51,7 +51,7 @@ namespace CloudStorage {
 		private ObjectList2 Resources { get { return j; } }
 		private IAuthMethod icm { get { return DownloadStream; } }
 		private IDropboxListing eventSink { get { return listener; } }
-		private JsonBodyWriter jsonWriter { get { return dud; } }
+		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
 
 		public bool IsIncludeDeleted() { return includeDeleted; }
 		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
@@ -89,10 +89,10 @@ namespace CloudStorage {
 		/// <summary>A JSON array of strings (type 2: left out when empty).</summary>
 		private async Task X(string name, StringList2 values, int type) {
 			if (type == 2 && values.U() == 0) return;
-			await dud.W(name);
-			await dud.Lr();
-			for (int index = 0; index < values.U(); index++) await dud.C(values.U(index), 0);
-			await dud.Ln();
+			await JsonBody.WriteNameAsync(name);
+			await JsonBody.BeginArrayAsync();
+			for (int index = 0; index < values.U(); index++) await JsonBody.WriteItemAsync(values.U(index), 0);
+			await JsonBody.EndArrayAsync();
 		}
 
 		/// <summary>Converts a time text from one format to another (an empty format leaves it as it is).</summary>

@@ -10,11 +10,11 @@ namespace CloudStorage
 			TextBuffer2 request = new TextBuffer2();
 			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
 			base.K();
-			await dud.Lq();
+			await JsonBody.BeginObjectAsync();
 			await i("path", request.GetText());
 			await f("parent_rev", updateRevision.GetText(), 2);
-			await dud.LE();
-			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
+			await JsonBody.EndObjectAsync();
+			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
 		}
 
 		private async Task DownloadResourceAsync(string path)
@@ -30,7 +30,7 @@ namespace CloudStorage
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
 			base.K();
-			await dud.Lq();
+			await JsonBody.BeginObjectAsync();
 			await i("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
 			// which is the get_thumbnail case below.
@@ -43,10 +43,10 @@ namespace CloudStorage
 				FormatThumbnailSize(thumbnailSize, request);
 				await i("size", request.GetText());
 			}
-			await dud.LE();
+			await JsonBody.EndObjectAsync();
 			// Content endpoints take their JSON in the "arg" header, so it is set before the
 			// request is sent.
-			jR("arg", dud.r());
+			jR("arg", JsonBody.ToJson());
 			if (isFolder)
 			{
 				await UploadRangeAsync("https://content.dropboxapi.com/2/files/download_zip", false);
@@ -120,15 +120,15 @@ namespace CloudStorage
 			url.Set("https://api.dropboxapi.com/2/files/list_folder");
 			url.Append("/get_latest_cursor");
 			base.K();
-			await dud.Lq();
+			await JsonBody.BeginObjectAsync();
 			await i("path", request.GetText());
 			await base.R("recursive", recurseSubfolders);
 			await base.R("include_deleted", N);
 			await base.R("include_mounted_folders", includeMounted);
 			if (maxResults > 0)
 				await f("limit", maxResults);
-			await dud.LE();
-			await T(url.GetText(), 2, dud.r());
+			await JsonBody.EndObjectAsync();
+			await T(url.GetText(), 2, JsonBody.ToJson());
 			bool hasCursor = await l("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
 			SetLatestCursor(hasCursor ? GetResponseText() : "");

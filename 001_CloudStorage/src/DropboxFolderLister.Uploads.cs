@@ -71,9 +71,9 @@ namespace CloudStorage
 			TextBuffer2 log = new TextBuffer2();
 			r();
 			try {
-				due.p(error.GetText());
-				await due.LP();
-				due.C("/json/error/.tag");
+				JsonDocument.Load(error.GetText());
+				await JsonDocument.ParseAsync();
+				JsonDocument.SelectPath("/json/error/.tag");
 				log.Format("Server Error [%s]", GetResponseText());
 				// A user-facing message is preferred; the error summary is only used when none is
 				// present.

@@ -714,7 +714,7 @@ namespace CloudStorage {
             return this.owner.BuildRequestAsync(this.pathRequest);
           case 1:
             ((ClientBase)this.owner).K();
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 2:
             return this.owner.i("path", this.pathRequest.GetText());
           case 3:
@@ -722,9 +722,9 @@ namespace CloudStorage {
             // flag comes from includeDeleted.
             return ((ClientBase)this.owner).R("autorename", this.owner.includeDeleted);
           case 4:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.dud.r());
+            return this.owner.T("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.JsonBody.ToJson());
         }
       }
 
@@ -811,13 +811,13 @@ namespace CloudStorage {
             // any body step, so error 202 leaves nothing sent.
             if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
             ((ClientBase)this.owner).K();
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 1:
             return this.owner.i("path", this.linkRequest.GetText());
           case 2:
-            return this.owner.dud.W("settings");
+            return this.owner.JsonBody.WriteNameAsync("settings");
           case 3:
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 4:
             // linkRequest is reused. Its path is consumed in step 1, and steps 4 and 5 refill it
             // before it is read again.
@@ -831,11 +831,11 @@ namespace CloudStorage {
           case 6:
             return this.owner.f("expires", this.owner.createLinkExpiration.GetText(), 2);
           case 7:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           case 8:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.dud.r());
+            return this.owner.T("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.JsonBody.ToJson());
         }
       }
 

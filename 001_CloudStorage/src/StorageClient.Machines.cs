@@ -159,7 +159,7 @@ namespace CloudStorage
                                 break;
                             }
                             Owner.K();
-                            if (Suspend(Owner.dud.Lq(), 1, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.BeginObjectAsync(), 1, ref state, ref step)) return false;
                             break;
                         case 1:
                             Resume(ref state);
@@ -219,11 +219,11 @@ namespace CloudStorage
                             break;
                         case 6:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.W("parent"), 7, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.WriteNameAsync("parent"), 7, ref state, ref step)) return false;
                             break;
                         case 7:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.Lq(), 8, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.BeginObjectAsync(), 8, ref state, ref step)) return false;
                             break;
                         case 8:
                             Resume(ref state);
@@ -231,18 +231,18 @@ namespace CloudStorage
                             break;
                         case 9:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.LE(), 10, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.EndObjectAsync(), 10, ref state, ref step)) return false;
                             break;
                         case 10:
                             Resume(ref state);
                             step = StepCloseBody;
                             break;
                         case StepCloseBody:
-                            if (Suspend(Owner.dud.LE(), 11, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.EndObjectAsync(), 11, ref state, ref step)) return false;
                             break;
                         case 11:
                             Resume(ref state);
-                            BodyBuilder.Set(Owner.dud.r());
+                            BodyBuilder.Set(Owner.JsonBody.ToJson());
                             // An empty object is cleared so that no attributes part is sent when
                             // no field was written.
                             if (BodyBuilder.EqualsIgnoreCase("{}"))
@@ -313,7 +313,7 @@ namespace CloudStorage
                         case 14:
                             Resume(ref state);
                             Owner.K();
-                            if (Suspend(Owner.dud.Lq(), 15, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.BeginObjectAsync(), 15, ref state, ref step)) return false;
                             break;
                         case 15:
                             Resume(ref state);
@@ -324,11 +324,11 @@ namespace CloudStorage
                                 step = StepCommitParts;
                                 break;
                             }
-                            if (Suspend(Owner.dud.W("attributes"), 16, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.WriteNameAsync("attributes"), 16, ref state, ref step)) return false;
                             break;
                         case 16:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.Lq(), 17, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.BeginObjectAsync(), 17, ref state, ref step)) return false;
                             break;
                         case 17:
                             Resume(ref state);
@@ -336,32 +336,32 @@ namespace CloudStorage
                             break;
                         case 18:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.LE(), 19, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.EndObjectAsync(), 19, ref state, ref step)) return false;
                             break;
                         case 19:
                             Resume(ref state);
                             step = StepCommitParts;
                             break;
                         case StepCommitParts:
-                            if (Suspend(Owner.dud.W("parts"), 20, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.WriteNameAsync("parts"), 20, ref state, ref step)) return false;
                             break;
                         case 20:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.Lr(), 21, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.BeginArrayAsync(), 21, ref state, ref step)) return false;
                             break;
                         case 21:
                             Resume(ref state);
                             // The parts array is filled from the string held in DigestBuilder,
                             // which this step passes to the JSON writer.
-                            if (Suspend(Owner.dud.U(DigestBuilder.GetText()), 22, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.WriteRawItemAsync(DigestBuilder.GetText()), 22, ref state, ref step)) return false;
                             break;
                         case 22:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.Ln(), 23, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.EndArrayAsync(), 23, ref state, ref step)) return false;
                             break;
                         case 23:
                             Resume(ref state);
-                            if (Suspend(Owner.dud.LE(), 24, ref state, ref step)) return false;
+                            if (Suspend(Owner.JsonBody.EndObjectAsync(), 24, ref state, ref step)) return false;
                             break;
                         case 24:
                             Resume(ref state);
@@ -370,7 +370,7 @@ namespace CloudStorage
                             UrlBuilder.Set(Owner.uploadSessionUrl.GetText());
                             UrlBuilder.Append("/commit");
                             Owner.skipQueryParameters = true;
-                            if (Suspend(Owner.SendCommandAsync(UrlBuilder.GetText(), 2, Owner.dud.r()), 25, ref state, ref step)) return false;
+                            if (Suspend(Owner.SendCommandAsync(UrlBuilder.GetText(), 2, Owner.JsonBody.ToJson()), 25, ref state, ref step)) return false;
                             break;
                         case 25:
                             Resume(ref state);

@@ -30,8 +30,8 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinkPassword { get { return createLinkPassword; } }
 		private TextBuffer2 sharedLinkUnsharedAt { get { return createLinkExpiration; } }
 		private bool computeContentMd5 { get { return hashSimpleUploads; } }
-		private JsonBodyWriter jsonWriter { get { return dud; } }
-		private JsonBodyReader jsonParser { get { return due; } }
+		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
+		private JsonBodyReader jsonParser { get { return JsonDocument; } }
 
 		private void q(string value) { V.Set(value); }
 		private int StringLength(string value) { return GetLength(value); }
@@ -83,7 +83,7 @@ namespace CloudStorage {
 		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }
 		private Task WriteBoolPropertyAsync(string name, bool value) { return R(name, value); }
 		private Task WriteNullAsync(string name) { return f(name, "null", 1); }
-		private Task WriteArrayAsync(string name, StringList2 values, int type) { return dud.WriteArrayAsync(name, values, type); }
+		private Task WriteArrayAsync(string name, StringList2 values, int type) { return JsonBody.WriteArrayAsync(name, values, type); }
 		/// <summary>The selected JSON array's values.</summary>
 		private void M(StringList2 values) {
 			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.b(node.Z());

@@ -9,15 +9,15 @@ private async Task<string> CreateFolderAsync(string folderName, string parentId)
 jy(folderName, "FolderName must be specified when calling this method.");
 this.ValidateParameter("ParentId", parentId, false, true, true);
 K();
-await this.dud.Lq();
+await this.JsonBody.BeginObjectAsync();
 await i("name", folderName);
-await this.dud.W("parent");
-await this.dud.Lq();
+await this.JsonBody.WriteNameAsync("parent");
+await this.JsonBody.BeginObjectAsync();
 // An empty parent ID falls back to "d:0".
 await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
-await this.dud.LE();
-await this.dud.LE();
-await this.T("https://api.box.com/2.0/folders", 2, this.dud.r());
+await this.JsonBody.EndObjectAsync();
+await this.JsonBody.EndObjectAsync();
+await this.T("https://api.box.com/2.0/folders", 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(false);
 return result;
 }
@@ -30,16 +30,16 @@ TextBuffer2 request = new TextBuffer2();
 bool hasFile = this.IsFileId(resourceId);
 AppendResourcePath("/copy", resourceId, request);
 K();
-await this.dud.Lq();
+await this.JsonBody.BeginObjectAsync();
 await this.f("name", name, 2);
-await this.dud.W("parent");
-await this.dud.Lq();
+await this.JsonBody.WriteNameAsync("parent");
+await this.JsonBody.BeginObjectAsync();
 await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
-await this.dud.LE();
+await this.JsonBody.EndObjectAsync();
 // Only files send a version; for folders the value is empty.
 await this.f("version", hasFile ? this.versionId.GetText() : "", 2);
-await this.dud.LE();
-await this.T(request.GetText(), 2, this.dud.r());
+await this.JsonBody.EndObjectAsync();
+await this.T(request.GetText(), 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(hasFile);
 return result;
 }

@@ -201,7 +201,7 @@ namespace CloudStorage {
 					this.jR("offset", page.GetText());
 				}
 				await this.T(url.GetText(), 1, "");
-				this.due.e(true);
+				this.JsonDocument.e(true);
 				if (!await this.c("/json/entries", page))
 				{
 					throw new ApiException(600, "Failed to commit resumable upload.");

@@ -513,7 +513,7 @@ namespace CloudStorage
             this.SelectPath(path);
             // Every item created from this entry shares the $parent, $scope and $template values
             // read above.
-            for (JsonNode node = JsonDocument.M().S(); null != node; node = node.n())
+            for (JsonNode node = JsonDocument.GetNode().S(); null != node; node = node.n())
             {
                 if (l("$", node.M(), 1) != 0)
                 {

@@ -835,9 +835,9 @@ namespace CloudStorage
 
 			try
 			{
-				due.p(response.GetText());
-				await due.LP();
-				due.C("/json/RemoteException/exception");
+				JsonDocument.Load(response.GetText());
+				await JsonDocument.ParseAsync();
+				JsonDocument.SelectPath("/json/RemoteException/exception");
 				message.Format("Server Error [%s]", GetResponseText());
 				if (await l("/json/RemoteException/message")) {
 					message.Append(": ");
