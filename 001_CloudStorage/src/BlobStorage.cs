@@ -472,19 +472,19 @@ namespace CloudStorage {
 
 		public void AbortCopyBlob (string destBlob, string copyIdValue) {
 			CheckContainer ();
-			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
-			JB (copyIdValue, "CopyId must be specified when calling this method.");
+			this.RequireValue (destBlob, "DestBlob must be specified when calling this method.", true);
+			RequireValue (copyIdValue, "CopyId must be specified when calling this method.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), destBlob, url);
 			Jm ("comp", "copy");
 			Jm ("copyid", copyIdValue);
 			this.q ("x-ms-copy-action", "abort");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public void AddBlockToList (string id, int blockListType) {
-			JB (id, "Id must be specified when calling this method.");
+			RequireValue (id, "Id must be specified when calling this method.");
 			if (blockListType < 0 || blockListType > 2) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			BlockEntry entry = new BlockEntry ();
 			entry.p (id);
@@ -505,7 +505,7 @@ namespace CloudStorage {
 
 		public void AppendBlock (string appendBlob) {
 			CheckContainer ();
-			this.Z (appendBlob, "AppendBlob must be specified when calling this method.", true);
+			this.RequireValue (appendBlob, "AppendBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), appendBlob, url);
 			Jm ("comp", "appendblock");
@@ -525,7 +525,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void ClearPages (string pageBlob, long byteOffset, long pageCount) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (byteOffset < 0 || byteOffset % 512 != 0) throw new ServiceException (202, "ByteOffset must be greater than or equal to 0, and a multiple of 512.");
 			if (pageCount < 1) throw new ServiceException (202, "PageCount must be greater than or equal to 1.");
 			TextBuffer url = new TextBuffer ();
@@ -538,7 +538,7 @@ namespace CloudStorage {
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			JY ("If-Match", ifMatch.GetText ());
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -550,9 +550,9 @@ namespace CloudStorage {
 		public string StartCopyBlob (string srcBlob, string destBlob, string destContainer) {
 			if (copySourceUrl.Length () == 0) {
 				CheckContainer ();
-				this.Z (srcBlob, "SrcBlob must be specified when calling this method.", true);
+				this.RequireValue (srcBlob, "SrcBlob must be specified when calling this method.", true);
 			} else if (container.Length () == 0 && GetLength (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
-			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
+			this.RequireValue (destBlob, "DestBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 
 			if (copySourceUrl.Length () > 0) {
@@ -593,7 +593,7 @@ namespace CloudStorage {
 				JY ("If-Match", ifMatch.GetText ());
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 			ReadCopyHeaders ();
 			return this.copyStatus.EqualsIgnoreCase ("pending") ? this.copyId.GetText () : "";
 		}
@@ -605,7 +605,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void CreateBlob (string blob, int blobType, long pageBlobSize) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			if (blobType < 0 || blobType > 2) throw new ServiceException (202, "BlobType must be 0, 1, or 2.");
 			if (blobType == 1 && (pageBlobSize < 0 || pageBlobSize % 512 != 0)) throw new ServiceException (202, "When creating a page blob, PageBlobSize must be greater than or equal to 0, and a multiple of 512.");
 			long dataSize = 0L;
@@ -655,14 +655,14 @@ namespace CloudStorage {
 				// request is sent without the data and the content then goes up in blocks. With a
 				// limit of -1, the direct path is always taken.
 				if (dataSize > simpleUploadLimit && ! (simpleUploadLimit == - 1)) {
-					a (url.GetText (), 5, "");
+					SendTextRequest (url.GetText (), 5, "");
 					UploadInBlocks (blob, dataSize);
 				} else {
 					UploadData (url.GetText (), true);
 				}
 
 			} else {
-				a (url.GetText (), 5, "");
+				SendTextRequest (url.GetText (), 5, "");
 			}
 
 		}
@@ -675,12 +675,12 @@ namespace CloudStorage {
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public string CreateSnapshot (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "snapshot");
@@ -690,8 +690,8 @@ namespace CloudStorage {
 				this.AddMetadataHeaders (metadata);
 			}
 
-			a (url.GetText (), 5, "");
-			return eO ("x-ms-snapshot");
+			SendTextRequest (url.GetText (), 5, "");
+			return GetResponseHeader ("x-ms-snapshot");
 		}
 
 		/// <summary>
@@ -701,7 +701,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void DeleteBlob (string blob, int deleteAction) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
@@ -713,7 +713,7 @@ namespace CloudStorage {
 				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
 			}
 
-			a (url.GetText (), 6, "");
+			SendTextRequest (url.GetText (), 6, "");
 		}
 
 		public void DeleteContainer () {
@@ -723,12 +723,12 @@ namespace CloudStorage {
 			Jm ("restype", "container");
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			JY ("If-Match", ifMatch.GetText ());
-			a (url.GetText (), 6, "");
+			SendTextRequest (url.GetText (), 6, "");
 		}
 
 		public void DownloadBlob (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			TextBuffer range = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
@@ -755,7 +755,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void FetchBlobProperties (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			JY ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () == 0) {
 				JY ("x-ms-lease-id", leaseId.GetText ());
@@ -763,7 +763,7 @@ namespace CloudStorage {
 			BlobItem item = new BlobItem ();
 			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
 			ReadCopyHeaders ();
-			appendedBlockCount = o (eO ("x-ms-blob-committed-block-count"));
+			appendedBlockCount = o (GetResponseHeader ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
 			blobs.Add ((object) item);
 			metadata.Clear ();
@@ -784,10 +784,10 @@ namespace CloudStorage {
 			Jm ("restype", "container");
 			Jm ("comp", "acl");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			signedIdentifiers.Clear ();
 			ParseSignedIdentifiers ();
-			return this.ParsePublicAccess (eO ("x-ms-blob-public-access"));
+			return this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access"));
 		}
 
 		public void FetchContainerProperties () {
@@ -796,7 +796,7 @@ namespace CloudStorage {
 			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 3, "");
+			SendTextRequest (url.GetText (), 3, "");
 			ContainerItem item = new ContainerItem ();
 			ReadContainerHeaders (container.GetText (), item);
 			containers.Clear ();
@@ -819,12 +819,12 @@ namespace CloudStorage {
 		/// </summary>
 		public string CreateSharedAccessSignature (string blob, string permissions, string startTime, string expiryTime) {
 			CheckContainer ();
-			JB (account.GetText (), "The Account property must be set before calling this method.");
-			JB (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
+			RequireValue (account.GetText (), "The Account property must be set before calling this method.");
+			RequireValue (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
 			int identifierIndex = Jg (this.queryParameters, "si");
 			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
-				JB (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
-				JB (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+				RequireValue (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
 
 			rdf.Clear ();
@@ -910,11 +910,11 @@ namespace CloudStorage {
 				this.S ("x-ms-lease-break-period", duration);
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 			// After the call, LeaseId tracks the lease. Acquire and renew take the Id from the
 			// response, change takes newLeaseId, release clears it, and break leaves it unchanged.
 			if (! (leaseAction > 1)) {
-				leaseId.Set (eO ("x-ms-lease-id"));
+				leaseId.Set (GetResponseHeader ("x-ms-lease-id"));
 			} else if (leaseAction == 2) {
 				leaseId.Set (newLeaseId);
 			} else if (leaseAction == 3) {
@@ -923,7 +923,7 @@ namespace CloudStorage {
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
 			// action.
-			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (eO ("x-ms-lease-time")) : - 1;
+			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (GetResponseHeader ("x-ms-lease-time")) : - 1;
 		}
 
 		/// <summary>
@@ -957,7 +957,7 @@ namespace CloudStorage {
 
 			this.T (include, ",", rdf);
 			JV ("include", rdf.GetText ());
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			if (! base.m || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
@@ -975,7 +975,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void PutBlockList (string blockBlob, int blockListType) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blockBlob, url);
@@ -988,7 +988,7 @@ namespace CloudStorage {
 				Jm ("blocklisttype", rdf.GetText ());
 			}
 
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			ParseBlockList ();
 		}
 
@@ -1000,7 +1000,7 @@ namespace CloudStorage {
 			JV ("prefix", prefix.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			e (listWithMetadata, "include", "metadata");
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
 			if (! base.m || containerMarker.Length () == 0) {
 				containers.Clear ();
@@ -1015,7 +1015,7 @@ namespace CloudStorage {
 
 		public void ListPageRanges (string pageBlob) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "pagelist");
@@ -1029,14 +1029,14 @@ namespace CloudStorage {
 				JY ("x-ms-range", rdf.GetText ());
 			}
 
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			ParsePageList ();
 		}
 
 		public string BuildBlockUrl (string blockBlob, string blockId) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
-			JB (blockId, "BlockId must be specified when calling this method.");
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			RequireValue (blockId, "BlockId must be specified when calling this method.");
 			PutBlock (blockBlob, blockId, rdf, null);
 			return rdf.GetText ();
 		}
@@ -1049,7 +1049,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void CommitBlockList (string blockBlob, string blockListString) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			try {
 				// Starts multi-request mode when the caller is not already in it. The finally
 				// block always clears N, even if UploadInBlocks set it first, because
@@ -1131,7 +1131,7 @@ namespace CloudStorage {
 
 				rdo.K ();
 				rdo.o ();
-				a (url.GetText (), 5, rdo.C ());
+				SendTextRequest (url.GetText (), 5, rdo.C ());
 			} finally {
 				base.N = false;
 				ResetRequest ();
@@ -1140,7 +1140,7 @@ namespace CloudStorage {
 
 		public void WritePages (string pageBlob, long writeOffset) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (writeOffset < 0 || writeOffset % 512 != 0) throw new ServiceException (202, "WriteOffset must be greater than or equal to 0, and a multiple of 512.");
 			this.my ();
 			long dataSize = eI (blobData);
@@ -1216,16 +1216,16 @@ namespace CloudStorage {
 
 			rdo.K ();
 			rdo.o ();
-			a (url.GetText (), 5, rdo.C ());
+			SendTextRequest (url.GetText (), 5, rdo.C ());
 		}
 
 		public void UndeleteBlob (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "undelete");
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1234,7 +1234,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void SetBlobProperties (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			BlobItem item = this.FindBlob (blob);
 			if (item == null) {
 				TextBuffer message = new TextBuffer ();
@@ -1256,7 +1256,7 @@ namespace CloudStorage {
 			JY ("x-ms-blob-content-md5", item.W ());
 			JY ("x-ms-blob-content-type", item.T ());
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public void SetBlobMetadata (string blob) {
@@ -1270,7 +1270,7 @@ namespace CloudStorage {
 
 			this.AddMetadataHeaders (metadata);
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1279,7 +1279,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void SetPageBlobProperties (string pageBlob, long newSize, int sequenceNumAction, long newSequenceNum) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (newSize != - 1 && (newSize < 0 || newSize % 512 != 0)) throw new ServiceException (202, "NewSize must be -1, or a value that is greater than or equal to 0 and a multiple of 512.");
 			if (sequenceNumAction < 0 || sequenceNumAction > 3) throw new ServiceException (202, "SequenceNumAction must be 0, 1, 2, or 3.");
 			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
@@ -1300,7 +1300,7 @@ namespace CloudStorage {
 				}
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1394,7 +1394,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			JV ("snapshot", snapshotTime);
-			a (url.GetText (), 3, "");
+			SendTextRequest (url.GetText (), 3, "");
 			ReadBlobHeaders (blob, snapshotTime, item);
 		}
 
@@ -1516,29 +1516,29 @@ namespace CloudStorage {
 
 		private void ReadBlobHeaders (string blob, string snapshotTime, BlobItem item) {
 			item.q ();
-			item.Y (eO ("x-ms-access-tier"));
-			item.J (eO ("x-ms-access-tier-change-time"));
-			item.o (Compare ("true", eO ("x-ms-access-tier-inferred")) == 0);
-			item.g (eO ("x-ms-archive-status"));
-			item.K (eO ("Cache-Control"));
+			item.Y (GetResponseHeader ("x-ms-access-tier"));
+			item.J (GetResponseHeader ("x-ms-access-tier-change-time"));
+			item.o (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
+			item.g (GetResponseHeader ("x-ms-archive-status"));
+			item.K (GetResponseHeader ("Cache-Control"));
 			item.T (container.GetText ());
-			item.W (eO ("Content-Disposition"));
-			item.r (eO ("Content-Encoding"));
-			item.D (eO ("Content-Language"));
-			item.q (o (eO ("Content-Length")));
-			item.S (eO ("Content-MD5"));
-			item.Z (eO ("Content-Type"));
-			item.JY (eO ("x-ms-creation-time"));
-			item.JJ (eO ("ETag"));
-			item.Jo (Compare ("locked", eO ("x-ms-lease-status")) == 0);
-			item.Jm (Compare ("infinite", eO ("x-ms-lease-duration")) == 0);
-			item.JV (this.ParseLeaseState (eO ("x-ms-lease-state")));
-			item.Jg (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.W (GetResponseHeader ("Content-Disposition"));
+			item.r (GetResponseHeader ("Content-Encoding"));
+			item.D (GetResponseHeader ("Content-Language"));
+			item.q (o (GetResponseHeader ("Content-Length")));
+			item.S (GetResponseHeader ("Content-MD5"));
+			item.Z (GetResponseHeader ("Content-Type"));
+			item.JY (GetResponseHeader ("x-ms-creation-time"));
+			item.JJ (GetResponseHeader ("ETag"));
+			item.Jo (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.Jm (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.JV (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.Jg (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 			item.JK (blob);
 			item.Jf (snapshotTime);
-			item.JW (this.ParseBlobType (eO ("x-ms-blob-type")));
+			item.JW (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
 			if (item.Lh () == 1) {
-				item.JB (o (eO ("x-ms-blob-sequence-number")));
+				item.JB (o (GetResponseHeader ("x-ms-blob-sequence-number")));
 			}
 
 		}
@@ -1724,17 +1724,17 @@ namespace CloudStorage {
 
 		private void ReadContainerHeaders (string name, ContainerItem item) {
 			item.J ();
-			item.x (eO ("ETag"));
-			item.I (Compare ("true", eO ("x-ms-has-immutability-policy")) == 0);
-			item.M (Compare ("true", eO ("x-ms-has-legal-hold")) == 0);
-			item.H (Compare ("locked", eO ("x-ms-lease-status")) == 0);
+			item.x (GetResponseHeader ("ETag"));
+			item.I (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
+			item.M (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
+			item.H (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
 			// The lease and boolean flags compare header text exactly: only "locked", "infinite"
 			// and "true" count. Any other value, or a missing header, gives false.
-			item.C (Compare ("infinite", eO ("x-ms-lease-duration")) == 0);
-			item.K (this.ParseLeaseState (eO ("x-ms-lease-state")));
-			item.a (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.C (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.K (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.a (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 			item.p (name);
-			item.T (this.ParsePublicAccess (eO ("x-ms-blob-public-access")));
+			item.T (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
 		}
 
 		private void ParseContainerList () {
@@ -1801,10 +1801,10 @@ namespace CloudStorage {
 		}
 
 		private void ReadCopyHeaders () {
-			this.copyId.Set (eO ("x-ms-copy-id"));
-			copyProgress.Set (eO ("x-ms-copy-progress"));
-			this.copyStatus.Set (eO ("x-ms-copy-status"));
-			copyStatusDesc.Set (eO ("x-ms-copy-status-description"));
+			this.copyId.Set (GetResponseHeader ("x-ms-copy-id"));
+			copyProgress.Set (GetResponseHeader ("x-ms-copy-progress"));
+			this.copyStatus.Set (GetResponseHeader ("x-ms-copy-status"));
+			copyStatusDesc.Set (GetResponseHeader ("x-ms-copy-status-description"));
 		}
 
 		/// <summary>
@@ -1904,7 +1904,7 @@ namespace CloudStorage {
 					// For a file-backed body the signer is given the real size, since no array
 					// length is available here.
 					signer.K (dataSize);
-					a (url, 5, "");
+					SendTextRequest (url, 5, "");
 				}
 
 			} finally {
@@ -2199,7 +2199,7 @@ namespace CloudStorage {
 		/// other code to 600.
 		/// </summary>
 		protected internal override void CheckServerError () {
-			string errorCode = eO ("x-ms-error-code");
+			string errorCode = GetResponseHeader ("x-ms-error-code");
 			if (! (GetLength (errorCode) > 0)) return;
 			TextBuffer message = new TextBuffer ();
 			try {

@@ -457,18 +457,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_cancel_large_file", url);
     Jm("fileId", multipartFileId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
   public void AddFileInfo(string name, string value) 
   {
-    JB(name, "Name must be specified when calling this method.");
+    RequireValue(name, "Name must be specified when calling this method.");
 
     FileInfoEntry entry = new FileInfoEntry();
     entry.J(name);
@@ -485,8 +485,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void Authorize2() 
   {
-    JB(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
-    JB(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
+    RequireValue(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+    RequireValue(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
 
     QM(0);
     base.QQ(this.applicationKeyId.GetText());
@@ -494,7 +494,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
     // key id and key set just before are used instead.
     authContext = -1;
-    a("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
+    SendTextRequest("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
     ParseAuthorizeResponse();
   }
 
@@ -503,7 +503,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     // N marks a multi-request operation. While it is set, SendRequestBody does not perform its
     // per-request step, and the finally block clears N and resets once the whole sequence ends.
@@ -538,7 +538,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       }
       HeaderWriter.EndArray();
       HeaderWriter.EndObject();
-      a(url.GetText(), 2, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     }
     finally
     {
@@ -552,8 +552,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
-    this.Z(destFileName, "DestFileName must be specified when calling this method.", true);
+    this.RequireValue(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.RequireValue(destFileName, "DestFileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_file", url);
@@ -579,7 +579,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.WriteRaw("metadataDirective", "COPY");
     }
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -590,8 +590,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_part", url);
@@ -602,7 +602,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     WriteInt("partNumber", partNumber);
     WriteStringField("range", base.R.GetText(), 2);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -610,8 +610,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    JB(keyName, "KeyName must be specified when calling this method.");
-    JB(capabilities, "Capabilities cannot be empty.");
+    RequireValue(keyName, "KeyName must be specified when calling this method.");
+    RequireValue(capabilities, "Capabilities cannot be empty.");
     // A prefix restriction needs a bucket restriction, so a prefix without a bucket id is rejected
     // before any request is made.
     if (GetLength(allowedBucketId) == 0 && GetLength(allowedPrefix) > 0) throw new ServiceException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
@@ -632,7 +632,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     WriteStringField("bucketId", allowedBucketId, 2);
     WriteStringField("namePrefix", allowedPrefix, 2);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/applicationKeyId");
     rdf.Set(base.NodeText());
@@ -649,7 +649,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
+    this.RequireValue(bucketName, "BucketName must be specified when calling this method.", true);
     // An empty bucket type defaults to a private bucket.
     if (GetLength(bucketType) == 0) bucketType = "allPrivate";
 
@@ -662,7 +662,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("bucketType", bucketType);
     this.WriteFileInfo("bucketInfo", false);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/bucketId");
     return base.NodeText();
@@ -673,12 +673,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(keyId, "KeyId must be specified when calling this method.", true);
+    this.RequireValue(keyId, "KeyId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_key", url);
     Jm("applicationKeyId", keyId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
@@ -686,13 +686,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_bucket", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
@@ -700,8 +700,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     try
     {
@@ -718,7 +718,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         Jm("fileName", fileName);
         Jm("fileId", fileIds.H(i));
-        a(url.GetText(), 1, "");
+        SendTextRequest(url.GetText(), 1, "");
       }
     }
     finally
@@ -733,7 +733,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     try
     {
@@ -748,7 +748,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // from the id first.
       Jm("fileName", info.T());
       Jm("fileId", fileId);
-      a(url.GetText(), 1, "");
+      SendTextRequest(url.GetText(), 1, "");
     }
     finally
     {
@@ -778,8 +778,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (downloadUrl.Length() == 0) throw new ServiceException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
 
-    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketName, "BucketName must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     url.Set(downloadUrl.GetText());
@@ -799,7 +799,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_download_file_by_id", url);
@@ -812,13 +812,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/buckets");
     // An id that matches no bucket returns an empty list, which is turned into a not_found error
@@ -836,8 +836,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    JB(allowedBucketId, "AllowedBucketId must be specified when calling this method.");
-    JB(allowedPrefix, "AllowedPrefix must be specified when calling this method.");
+    RequireValue(allowedBucketId, "AllowedBucketId must be specified when calling this method.");
+    RequireValue(allowedPrefix, "AllowedPrefix must be specified when calling this method.");
     // The upper bound 604800 is seven days in seconds (7 × 86400).
     if (validityDuration < 1 || validityDuration > 604800) throw new ServiceException(202, "ValidityDuration must be a value in the range 1 to 604800, inclusive");
 
@@ -846,7 +846,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("bucketId", allowedBucketId);
     Jm("fileNamePrefix", allowedPrefix);
     JJ("validDurationInSeconds", validityDuration); // Must not be 0.
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/authorizationToken");
     return base.NodeText();
@@ -857,7 +857,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     B2FileInfo info = new B2FileInfo();
     GetFileInfo(fileId, info);
@@ -874,14 +874,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_hide_file", url);
     Jm("bucketId", bucketId);
     Jm("fileName", fileName);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -897,7 +897,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("accountId", accountInfo.p());
     U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
     JV("startApplicationKeyId", this.keyPagingToken.GetText());
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
@@ -923,7 +923,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     JV("bucketId", accountInfo.U());
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.buckets.Clear();
     this.ParseBucketList(listWithMetadata, false);
@@ -934,7 +934,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(0, bucketId);
   }
@@ -944,7 +944,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(2, bucketId);
   }
@@ -954,7 +954,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(1, bucketId);
   }
@@ -964,7 +964,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     ListPartsPage(multipartFileId, maxPartResults, true, parts, partPagingToken);
   }
@@ -976,7 +976,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // Only methods 1, 2 and 3 are accepted, matching the GET, POST and HEAD uses elsewhere in this
     // class.
     if (method != 1 && method != 3 && method != 2) throw new ServiceException(202, "HttpMethod must be GET, HEAD, or POST.");
-    JB(operation, "Operation must be specified when calling this method.");
+    RequireValue(operation, "Operation must be specified when calling this method.");
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
@@ -997,8 +997,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_start_large_file", url);
@@ -1009,7 +1009,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
     this.WriteFileInfo("fileInfo", false);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -1024,7 +1024,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_update_bucket", url);
@@ -1043,7 +1043,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       WriteLong("ifRevisionIs", this.ifRevision.ToLong());
     }
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -1051,8 +1051,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     // -1 disables the size check, so every upload goes through the simple path.
     if (!(SimpleUploadLimit == -1L))
@@ -1118,7 +1118,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     try
     {
@@ -1211,7 +1211,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     url.AppendUrlEncoded(fileName);
     try 
     {
-      a(url.GetText(), 3, "");
+      SendTextRequest(url.GetText(), 3, "");
       // The HEAD request succeeding means the file can be accessed. Any service error, whatever
       // its cause, is reported as false.
       return true;
@@ -1232,7 +1232,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
     Jm("fileId", fileId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     this.ParseFileEntry("/json", info);
   }
 
@@ -1297,7 +1297,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         break;
       }
     }
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing file list unless iterating with an existing subclass
     // ListFiles instance.
@@ -1368,7 +1368,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       Jm("prefix", fileName);
       JV("startFileName", startFileName.GetText());
       JV("startFileId", startFileId.GetText());
-      a(url.GetText(), 1, "");
+      SendTextRequest(url.GetText(), 1, "");
 
       this.SetPath("/json/files");
       int count = base.ChildCount();
@@ -1405,7 +1405,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
     U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
@@ -1706,7 +1706,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
     Jm(forPart ? "fileId" : "bucketId", id);
-    a(uploadUrl.GetText(), 1, "");
+    SendTextRequest(uploadUrl.GetText(), 1, "");
 
     this.SetPath("/json/uploadUrl");
     uploadUrl.Set(base.NodeText());
@@ -1809,7 +1809,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       }
       else 
       {
-        a(uploadUrl, 2, "");
+        SendTextRequest(uploadUrl, 2, "");
       }
     }
     finally

@@ -383,7 +383,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void ResumeUpload() {
-    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
+    RequireValue(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     // The resume URL is an absolute, pre-signed upload URL. It is used as given, without the
     // endpoint prefix or the bearer token, and its query string is decoded and rebuilt.
     absoluteUrl = omitAuthorization = decodeQuery = true;
@@ -413,7 +413,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string CreateFolder(string folderName) {
-    JB(folderName, "FolderName must be specified when calling this method.");
+    RequireValue(folderName, "FolderName must be specified when calling this method.");
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("children", "", url);
     // Note that the request body below writes the conflict behavior directly from renameIfExists,
@@ -434,7 +434,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     }
     HeaderWriter.WriteProperty("folder", "{}", 0);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/id");
     return base.NodeText();
   }
@@ -448,7 +448,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.WriteProperty("type", viewOnly ? "view" : "edit", 2);
     HeaderWriter.WriteProperty("scope", createLinkScope.GetText(), 2);
     HeaderWriter.EndObject();
-    a(url.GetText(), 2, HeaderWriter.GetOutput());
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/link/webUrl");
     return base.NodeText();
   }
@@ -457,7 +457,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("", "", url);
-    a(url.GetText(), 6, "");
+    SendTextRequest(url.GetText(), 6, "");
   }
 
   public void DownloadContent() {
@@ -481,7 +481,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     DriveInfo drive = new DriveInfo();
     BuildDriveUrl(url);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     this.ReadDrive("/json", drive);
     ClearDrives();
     AddDrive(drive);
@@ -529,7 +529,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
       if (maxResults > 0) JJ("$top", maxResults);
     }
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
     if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
@@ -545,14 +545,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   public void MoveItem(string targetParentId) {
     EnsureResourceSelected();
-    Z(targetParentId, "ParentId must be specified when calling this method.", true);
+    RequireValue(targetParentId, "ParentId must be specified when calling this method.", true);
     MoveOrCopy(targetParentId, "", false);
   }
 
   public void CheckCopyStatus() {
-    JB(this.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
+    RequireValue(this.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(this.copyStatusUrl.GetText(), 1, "");
+    SendTextRequest(this.copyStatusUrl.GetText(), 1, "");
     // The monitor response uses either key name for progress. Each value is reset on absence so
     // stale data from an earlier poll is not reported.
     if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.Set("0.0");
@@ -565,9 +565,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void QueryUploadStatus() {
-    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
+    RequireValue(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(resumeUrl.GetText(), 1, "");
+    SendTextRequest(resumeUrl.GetText(), 1, "");
     ParseUploadStatus();
   }
 
@@ -632,7 +632,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string UploadFile(string fileName) {
-    JB(fileName, "FileName must be specified when calling this method.");
+    RequireValue(fileName, "FileName must be specified when calling this method.");
     ResourceItem item = new ResourceItem();
     item.H(fileName);
     UploadResource(item, true);
@@ -800,7 +800,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), copy ? 2 : 7, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), copy ? 2 : 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -808,7 +808,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (copy) {
       // An asynchronous copy returns no item. The Location header is the only handle for polling
       // through CheckCopyStatus.
-      this.copyStatusUrl.Set(eO("Location"));
+      this.copyStatusUrl.Set(GetResponseHeader("Location"));
       if (this.copyStatusUrl.Length() == 0) throw new ServiceException(600, "Server did not return copy status monitor URL.");
     }
   }
@@ -877,7 +877,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   protected internal void FetchResource(string id, string path, string relative, ResourceItem item) {
     TextBuffer url = new TextBuffer();
     BuildResourceUrl("", id, path, relative, "", url);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     ReadResource("/json", item);
   }
 
@@ -888,7 +888,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.GetText());
     else Jm("search", "");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
@@ -899,7 +899,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.GetText(), 1, "");
+        SendTextRequest(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -913,7 +913,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.GetText());
     else url.Set("/me/memberOf");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
@@ -927,7 +927,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.GetText(), 1, "");
+        SendTextRequest(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -985,7 +985,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
     absoluteUrl = skipQueryParams = isNextLink;
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
     // request or a mode change clears the list.
     if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
@@ -1154,7 +1154,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 2, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1170,7 +1170,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildDriveUrl(url);
     url.Append("/root");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/id");
     id.Set(base.NodeText());
   }
@@ -1209,7 +1209,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         er("application/octet-stream");
         try {
           eS(0L);
-          a(url.GetText(), 5, "");
+          SendTextRequest(url.GetText(), 5, "");
         } finally {
           mH();
         }
@@ -1287,7 +1287,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 7, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1311,7 +1311,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       eS(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
       if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
-      else a(resumeUrl.GetText(), 5, "");
+      else SendTextRequest(resumeUrl.GetText(), 5, "");
     } finally {
       mH();
     }

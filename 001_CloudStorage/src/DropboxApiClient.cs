@@ -452,7 +452,7 @@ namespace CloudStorage {
       WriteRaw("path", path.GetText());
       WriteBool("autorename", renameIfExists);
       HeaderWriter.EndObject();
-      a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.GetOutput());
+      SendTextRequest("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.GetOutput());
       SetPath("/json/metadata/id");
       return NodeText();
     }
@@ -478,7 +478,7 @@ namespace CloudStorage {
       WriteStringField("expires", createLinkExpiration.GetText(), 2);
       HeaderWriter.EndObject();
       HeaderWriter.EndObject();
-      a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.GetOutput());
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.GetOutput());
       SetPath("/json/url");
       return NodeText();
     }
@@ -491,7 +491,7 @@ namespace CloudStorage {
       WriteRaw("path", path.GetText());
       WriteStringField("parent_rev", revisionId.GetText(), 2);
       HeaderWriter.EndObject();
-      a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.GetOutput());
+      SendTextRequest(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.GetOutput());
     }
 
     public void DownloadResource(string resource) {
@@ -559,10 +559,10 @@ namespace CloudStorage {
         mR();
         account.x();
         omitContentType = true;
-        a("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
+        SendTextRequest("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
         ParseAccount(account);
         omitContentType = true;
-        a("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
+        SendTextRequest("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
         ParseSpaceUsage(account);
       }
       finally {
@@ -588,7 +588,7 @@ namespace CloudStorage {
         WriteInt("limit", maxResults);
       }
       HeaderWriter.EndObject();
-      a(url.GetText(), 2, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
       // Setting the marker also clears any list cursor left by an earlier paged listing.
       SetChangeMarker(PathExists("/json/cursor") ? NodeText() : "");
     }
@@ -638,7 +638,7 @@ namespace CloudStorage {
       else {
         omitContentType = true;
       }
-      a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
       if (base.m == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
@@ -668,13 +668,13 @@ namespace CloudStorage {
       WriteRaw("rev", revisionValue.GetText());
       WriteRaw("path", toPath.GetText());
       HeaderWriter.EndObject();
-      a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.GetOutput());
+      SendTextRequest("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.GetOutput());
       SetPath("/json/id");
       return NodeText();
     }
 
     public void RevokeSharedLink(string sharedLink) {
-      JB(sharedLink, "Invalid value provided for SharedLink.");
+      RequireValue(sharedLink, "Invalid value provided for SharedLink.");
       base.ResetHeaderWriter();
       HeaderWriter.BeginObject();
       WriteRaw("url", sharedLink);
@@ -752,7 +752,7 @@ namespace CloudStorage {
         // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
         // this one request only.
         omitAuthorization = true;
-        a("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.GetOutput());
+        SendTextRequest("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.GetOutput());
         changed = (PathExists("/json/changes") && IsTrue());
       }
       finally {
@@ -837,7 +837,7 @@ namespace CloudStorage {
       WriteBool((copy ? "allow_shared_folder" : "allow_ownership_transfer"), (copy ? allowCopySharedFolders : allowOwnershipTransfers));
       HeaderWriter.EndObject();
 
-      a((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.GetOutput());
+      SendTextRequest((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.GetOutput());
     }
 
     private void DownloadFrom(string url, bool directDownload) {
@@ -963,7 +963,7 @@ namespace CloudStorage {
       WriteRaw("path", path);
       WriteBool("include_deleted", includeDeleted);
       HeaderWriter.EndObject();
-      a("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.GetOutput());
+      SendTextRequest("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.GetOutput());
       ParseResource("/json", result);
     }
 
@@ -1115,7 +1115,7 @@ namespace CloudStorage {
           break;
       }
       HeaderWriter.EndObject();
-      a(url.GetText(), 2, HeaderWriter.GetOutput());
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
@@ -1395,7 +1395,7 @@ namespace CloudStorage {
           q(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
           Jm("arg", args.GetText());
-          a("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
+          SendTextRequest("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
           uploadSessionId.Clear();
         }
         else {
@@ -1425,7 +1425,7 @@ namespace CloudStorage {
           SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.v(), uploadContent.l(), true);
         }
         else {
-          a("https://content.dropboxapi.com/2/files/upload", 2, "");
+          SendTextRequest("https://content.dropboxapi.com/2/files/upload", 2, "");
         }
       }
       finally {

@@ -6,7 +6,7 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>The request half that the JSON service clients (TreeNodeBase and below) call in their short
 	/// names: query parameters gathered for the next request (Jm, JV, JJ, Jo), the sign-in scheme (QM: 0 Basic,
-	/// 3 none, 4 Digest, 5 NTLM/Negotiate, 6 Bearer), a(url, method, body) with the method codes 1 GET, 2 POST,
+	/// 3 none, 4 Digest, 5 NTLM/Negotiate, 6 Bearer), SendTextRequest(url, method, body) with the method codes 1 GET, 2 POST,
 	/// 3 HEAD, 4 OPTIONS, 5 PUT, 6 DELETE, 7 PATCH, the upload source (buffered data, temp file, upload stream
 	/// or local file) and the download target.</summary>
 	internal abstract partial class GlacierRequestBase {
@@ -65,7 +65,6 @@ namespace CloudStorage {
 		public int tt() { return responseMode; }
 		/// <summary>The status code of the last response, as text.</summary>
 		public string iz() { return GetStatusCode().ToString(); }
-		public string eO(string header) { return GetResponseHeader(header); }
 		public int U(string a, string b, int count) { return Y(a, b, count); }
 		/// <summary>The Range value of a download: the client's range, else from StartByte on.</summary>
 		public void eG(TextBuffer range) { range.SetText("bytes=" + (R.GetLength() > 0 ? R.GetText() : transferOffset + "-")); }
@@ -162,10 +161,10 @@ namespace CloudStorage {
 
 		// ---- checks and text helpers ----
 		/// <summary>Refuses an empty (or, with trim, blank) value with the message.</summary>
-		public void Z(string value, string message, bool trim) {
+		public void RequireValue(string value, string message, bool trim) {
 			if (value == null || (trim ? value.Trim() : value).Length == 0) throw new ServiceException(202, message);
 		}
-		public void JB(string value, string message) { Z(value, message, true); }
+		public void RequireValue(string value, string message) { RequireValue(value, message, true); }
 		/// <summary>The method code of a method name (def when unknown).</summary>
 		public int Y(string method, int def) {
 			int i = Array.IndexOf(Methods, (method ?? "").ToUpperInvariant());
@@ -237,7 +236,7 @@ namespace CloudStorage {
 
 		/// <summary>Sends a request with body text (the upload source when body is "" on PUT or POST) and parses a
 		/// JSON answer into the content tree.</summary>
-		public void a(string url, int method, string body) { SendTextRequest(url, method, body, true); }
+		public void SendTextRequest(string url, int method, string body) { SendTextRequest(url, method, body, true); }
 		public void SendTextRequest(string url, int method, string body, bool parse) {
 			byte[] data = Encoding.UTF8.GetBytes(body ?? "");
 			SendRequestBody(url, method, data, data.Length, true);
@@ -356,7 +355,6 @@ namespace CloudStorage {
 		protected internal bool Overwrite { get { return rcr; } set { rcr = value; } }
 		protected internal Stream2 UploadSource { get { return uploadStream; } set { uploadStream = value; } }
 		protected internal ObjectList QueryParams { get { return queryParams; } }
-		public void RequireValue(string value, string message) { JB(value, message); }
 		public void SplitString(string text, string separator, StringList result) { SplitList(text, separator, result); }
 		public void ReadResponseText(TextBuffer result) { eb(result); }
 		public void ParseResponse(TextBuffer text) { PV(text); }

@@ -119,18 +119,18 @@ namespace CloudStorage {
 			this.Aj(customParams, name, value, false);
 		}
 		public void Append(string filePath) {
-			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
 			UploadFile(filePath, true, false);
 		}
 		public void Delete(string path) {
-			this.Z(path, "Path must be specified when calling this method.", true);
+			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("DELETE", path, url);
 			Jm("recursive", recursiveDelete ? "true" : "false");
-			a(url.GetText(), 6, ""); // DELETE
+			SendTextRequest(url.GetText(), 6, ""); // DELETE
 		}
 		public void OpenFile(string filePath) {
-			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
 
 			// First, verify they're not attempting to download a folder:
 			FileStatus2 status = new FileStatus2(); // resource for given filePath
@@ -140,12 +140,12 @@ namespace CloudStorage {
 			ReadFile(filePath);
 		}
 		public void InvokeOperation(string httpMethod, string path, string op) {
-			JB(op, "Op must be specified when calling this method.");
+			RequireValue(op, "Op must be specified when calling this method.");
 			int method = Y(httpMethod, 1);
 			if (method != 1 && method != 2 && method != 5 && method != 6) throw new ServiceException(202, "HttpMethod must be GET, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl(op, path, url);
-			a(url.GetText(), method, "");
+			SendTextRequest(url.GetText(), method, "");
 			if (base.IsJsonContent()) {
 				TextBuffer response = new TextBuffer();
 				eb(response);
@@ -155,7 +155,7 @@ namespace CloudStorage {
 		public void PathExists(string path) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("GETCONTENTSUMMARY", path, url);
-			a(url.GetText(), 1, ""); // GET
+			SendTextRequest(url.GetText(), 1, ""); // GET
 			contentSummary.Reset(); // Reset ContentSummary results.
 			ParseContentSummary(contentSummary);
 		}
@@ -167,8 +167,8 @@ namespace CloudStorage {
 			FireResourceList(status.GetPathSuffix(), status.GetPath(), status.GetFileType(), status.GetModificationTime(), status.GetAccessTime(), status.GetLength(), status.GetPermission(), status.GetOwner(), status.GetGroup(), status.GetReplication());
 		}
 		public void Concat(string targetPath, string sourcePaths) {
-			this.Z(targetPath, "TargetFilePath must be specified when calling this method", true);
-			this.Z(sourcePaths, "SourceFilePaths must be specified when calling this method", true);
+			this.RequireValue(targetPath, "TargetFilePath must be specified when calling this method", true);
+			this.RequireValue(sourcePaths, "SourceFilePaths must be specified when calling this method", true);
 			TextBuffer target = new TextBuffer();
 			StringList sources = new StringList();
 			if (Y("/", targetPath, 1) != 0) {
@@ -189,63 +189,63 @@ namespace CloudStorage {
 			url = new TextBuffer();
 			BuildUrl("CONCAT", target.GetText(), url);
 			Jm("sources", rdf.GetText());
-			a(url.GetText(), 2, ""); // POST
+			SendTextRequest(url.GetText(), 2, ""); // POST
 		}
 		public void ListStatus(string path) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("LISTSTATUS", path, url);
-			a(url.GetText(), 1, ""); // GET
+			SendTextRequest(url.GetText(), 1, ""); // GET
 			fileStatuses.Clear();
 			ParseFileStatuses(path);
 		}
 		public string CreateDirectory(string dirPath) {
-			this.Z(dirPath, "NewDirPath must be specified when calling this method.", true);
+			this.RequireValue(dirPath, "NewDirPath must be specified when calling this method.", true);
 			NormalizePath(dirPath, rdf);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("MKDIRS", rdf.GetText(), url);
 			JV("permission", this.createPermission.GetText());
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 			return rdf.GetText();
 		}
 		public void Rename(string fromPath, string toPath) {
-			this.Z(fromPath, "FromPath must be specified when calling this method.", true);
-			this.Z(toPath, "ToPath must be specified when calling this method.", true);
+			this.RequireValue(fromPath, "FromPath must be specified when calling this method.", true);
+			this.RequireValue(toPath, "ToPath must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("RENAME", fromPath, url);
 			Jm("destination", toPath);
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
 		public void SetReplication(string filePath, int replication) {
-			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
 			if (replication < 0 || replication > 32767) throw new ServiceException(202, "Replication must be a value in the range 0-32767 (inclusive).");
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETREPLICATION", filePath, url);
 			if (replication > 0) {
 				JJ("replication", replication);
 			}
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
 		public void SetOwner(string path, string owner, string group) {
-			this.Z(path, "Path must be specified when calling this method.", true);
+			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			if (GetLength(owner) == 0 && GetLength(group) == 0) return; // no change
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETOWNER", path, url);
 			JV("owner", owner);
 			JV("group", group);
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetPermission(string path, string permission) {
-			this.Z(path, "Path must be specified when calling this method.", true);
+			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETPERMISSION", path, url);
 			JV("permission", permission);
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetTimes(string path, long modificationTime, long accessTime) {
-			this.Z(path, "Path must be specified when calling this method.", true);
+			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			if (modificationTime < 0L && accessTime < 0L) return; // No change.
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETTIMES", path, url);
@@ -255,20 +255,20 @@ namespace CloudStorage {
 			if (accessTime >= 0L) {
 				Jo("accesstime", accessTime);
 			}
-			a(url.GetText(), 5, ""); // PUT
+			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public bool Truncate(string filePath, long newSize) {
-			this.Z(filePath, "FilePath must be specified when calling this method.", true);
+			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
 			if (newSize < 0L) throw new ServiceException(202, "NewSize must be greater than or equal to 0.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl("TRUNCATE", filePath, url);
 			Jo("newlength", newSize);
-			a(url.GetText(), 2, ""); // POST
+			SendTextRequest(url.GetText(), 2, ""); // POST
 			this.SetPath("/json/boolean");
 			return IsTrue();
 		}
 		public string CreateFile(string filePath) {
-			this.Z(filePath, "NewFilePath must be specified when calling this method.", true);
+			this.RequireValue(filePath, "NewFilePath must be specified when calling this method.", true);
 			NormalizePath(filePath, rdf);
 			UploadFile(rdf.GetText(), false, true);
 			return rdf.GetText();
@@ -327,7 +327,7 @@ namespace CloudStorage {
 		private void GetHomeDirectory(TextBuffer result) {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("GETHOMEDIRECTORY", "", url);
-			a(url.GetText(), 1, ""); // GET
+			SendTextRequest(url.GetText(), 1, ""); // GET
 			this.SetPath("/json/Path");
 			result.Set(NodeText());
 		}
@@ -336,7 +336,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			NormalizePath(path, normalized);
 			BuildUrl("GETFILESTATUS", normalized.GetText(), url);
-			a(url.GetText(), 1, ""); // GET
+			SendTextRequest(url.GetText(), 1, ""); // GET
 			this.ParseFileStatus("/json/FileStatus", status);
 			status.SetPath(normalized.GetText());
 			int slash;
@@ -458,7 +458,7 @@ namespace CloudStorage {
 				JV("permission", this.createPermission.GetText());
 			}
 			Jm("noredirect", "true");
-			a(location.GetText(), method, "");
+			SendTextRequest(location.GetText(), method, "");
 			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
 		private void UploadFile(string path, bool append, bool allowTempFile) {
@@ -485,7 +485,7 @@ namespace CloudStorage {
 					WriteBody(location.GetText(), method, fileData.v(), fileData.l(), true);
 				}
 				else {
-					a(location.GetText(), method, "");
+					SendTextRequest(location.GetText(), method, "");
 				}
 			}
 			finally {
