@@ -822,7 +822,7 @@ namespace CloudStorage {
 			RequireValue (account.GetText (), "The Account property must be set before calling this method.");
 			RequireValue (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
 			int identifierIndex = Jg (this.queryParameters, "si");
-			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
+			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).GetValue ()) == 0) {
 				RequireValue (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
@@ -1816,13 +1816,13 @@ namespace CloudStorage {
 			ObjectList headers = ts ();
 			for (int i = 0; i < headers.Count; i ++) {
 				ResponseHeader header = (ResponseHeader) headers [i];
-				headerName.Set (header.b ());
+				headerName.Set (header.GetName ());
 				if (headerName.StartsWith ("x-ms-meta-")) {
 					headerName.RemoveStart (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
 					entry.v (headerName.GetText ());
-					entry.e (header.n ());
+					entry.e (header.GetValue ());
 					entries.Add ((object) entry);
 				}
 
@@ -1995,8 +1995,8 @@ namespace CloudStorage {
 		private void AddCustomQueryParameters (bool skipExisting) {
 			for (int i = 0; i < this.queryParameters.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) this.queryParameters [i];
-				if (!(skipExisting && JX (rda, parameter.b ()))) {
-					Jm (parameter.b (), parameter.n ());
+				if (!(skipExisting && JX (rda, parameter.GetName ()))) {
+					Jm (parameter.GetName (), parameter.GetValue ());
 				}
 			}
 
@@ -2063,9 +2063,9 @@ namespace CloudStorage {
 			for (int i = 0; i < rda.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) rda [i];
 				result.Append (i > 0 ? '&' : '?');
-				result.AppendUrlEncoded (parameter.b ());
+				result.AppendUrlEncoded (parameter.GetName ());
 				result.Append ('=');
-				result.AppendUrlEncoded (parameter.n ());
+				result.AppendUrlEncoded (parameter.GetValue ());
 			}
 
 		}
@@ -2087,15 +2087,15 @@ namespace CloudStorage {
 				int colon = line.IndexOf (':');
 				if (! (colon < 0)) {
 					header = new HeaderEntry2 ();
-					header.p (line.GetText (), colon);
+					header.SetName (line.GetText (), colon);
 					line.RemoveStart (colon + 1);
 					line.Trim ();
-					header.Ps (line.GetText ());
+					header.SetValue (line.GetText ());
 					rcz.Add ((object) header);
 				} else if (header != null) {
 					line.Trim ();
-					header.PP (" " );
-					header.PP (line.GetText ());
+					header.AppendValue (" " );
+					header.AppendValue (line.GetText ());
 				}
 
 			}
@@ -2130,9 +2130,9 @@ namespace CloudStorage {
 			NameValuePair header = null;
 			for (int i = 0; i < rcz.Count; i ++) {
 				header = (NameValuePair) rcz [i];
-				headers.Append (header.b ());
+				headers.Append (header.GetName ());
 				headers.Append (": ");
-				headers.Append (header.n ());
+				headers.Append (header.GetValue ());
 				headers.Append ("\r\n");
 			}
 

@@ -1888,7 +1888,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < extraParams.Count; i++) 
     {
       NameValuePair param = (NameValuePair)extraParams[i];
-      Jm(param.b(), param.n());
+      Jm(param.GetName(), param.GetValue());
     }
 
     // Re-create the URL with the query string pairs taken into the parameter list.
@@ -1929,9 +1929,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       NameValuePair pair = (NameValuePair)rda[i];
       result.Append(i > 0 ? '&' : '?');
-      result.AppendUrlEncoded(pair.b());
+      result.AppendUrlEncoded(pair.GetName());
       result.Append('=');
-      result.AppendUrlEncoded(pair.n());
+      result.AppendUrlEncoded(pair.GetValue());
     }
   }
 
@@ -1953,17 +1953,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       if (colon >= 0) // New header.
       {
         header = new HeaderEntry2();
-        header.p(line.GetText(), colon);
+        header.SetName(line.GetText(), colon);
         line.RemoveStart(colon + 1);
         line.Trim();
-        header.Ps(line.GetText());
+        header.SetValue(line.GetText());
         rcz.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
         line.Trim();
-        header.PP(" ");
-        header.PP(line.GetText());
+        header.AppendValue(" ");
+        header.AppendValue(line.GetText());
       }
     }
   }
@@ -1976,9 +1976,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < rcz.Count; i++) 
     {
       header = (NameValuePair)rcz[i];
-      headers.Append(header.b());
+      headers.Append(header.GetName());
       headers.Append(": ");
-      headers.Append(header.n());
+      headers.Append(header.GetValue());
       headers.Append("\r\n");
     }
     base.SetOtherHeaders(headers.GetText());

@@ -383,7 +383,7 @@ namespace CloudStorage {
                     if (index / (output.GetLength() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
                     codePoint += index / (output.GetLength() + 1);
                     index %= output.GetLength() + 1;
-                    output.W(index, new char[] { (char)codePoint });
+                    output.Insert(index, new char[] { (char)codePoint });
                     index++;
                 }
                 return output.GetText();

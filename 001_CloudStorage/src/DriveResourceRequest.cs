@@ -1357,7 +1357,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     int queryStart;
     for (int i = 0; i < this.queryParams.Count; i++) {
       NameValuePair param = (NameValuePair)this.queryParams[i];
-      Jm(param.b(), param.n());
+      Jm(param.GetName(), param.GetValue());
     }
 
     queryStart = url.IndexOf('?');
@@ -1395,9 +1395,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     for (int i = 0; i < this.rda.Count; i++) {
       NameValuePair param = (NameValuePair)this.rda[i];
       url.Append(i > 0 ? '&' : '?');
-      url.AppendUrlEncoded(param.b());
+      url.AppendUrlEncoded(param.GetName());
       url.Append('=');
-      url.AppendUrlEncoded(param.n());
+      url.AppendUrlEncoded(param.GetValue());
     }
   }
 

@@ -1462,7 +1462,7 @@ namespace CloudStorage {
       var index = 0;
       while (index < requestHeaders.Count) {
         var header = (NameValuePair)requestHeaders[index];
-        Jm(header.b(), header.n());
+        Jm(header.GetName(), header.GetValue());
         index++;
       }
       // Query parameters already in the URL are split out and re-added as parameters, so the query
@@ -1494,9 +1494,9 @@ namespace CloudStorage {
       for (var parameter = 0; parameter < rda.Count; parameter++) {
         var pair = (NameValuePair)rda[parameter];
         result.Append((parameter > 0 ? '&' : '?'));
-        result.AppendUrlEncoded(pair.b());
+        result.AppendUrlEncoded(pair.GetName());
         result.Append('=');
-        result.AppendUrlEncoded(pair.n());
+        result.AppendUrlEncoded(pair.GetValue());
       }
     }
 

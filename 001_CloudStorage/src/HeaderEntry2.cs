@@ -4,8 +4,5 @@ namespace CloudStorage {
 		/// <summary>The name is the first count chars of line.</summary>
 		public void SetName(string line, int count) { SetName((line ?? "").Substring(0, System.Math.Min(count, (line ?? "").Length)).Trim()); }
 		public void AppendValue(string text) { SetValue(GetValue() + text); }
-		public void p(string line, int count) { SetName(line, count); }
-		public void Ps(string value) { SetValue(value); }
-		public void PP(string text) { AppendValue(text); }
 	}
 }

@@ -384,8 +384,8 @@ internal sealed class MarkupReader : StringUtil {
   /// </summary>
   public string GetCurrentText() {
     if (hasEntityValue) {
-      if (tokenStart < tokenEnd) entityValue.PO(buffer.ToString(tokenStart, tokenEnd - tokenStart));
-      return entityValue.M();
+      if (tokenStart < tokenEnd) entityValue.Append(buffer.ToString(tokenStart, tokenEnd - tokenStart));
+      return entityValue.GetText();
     }
     return tokenEnd <= tokenStart ? "" : buffer.ToString(tokenStart, tokenEnd - tokenStart);
   }
@@ -864,21 +864,21 @@ internal sealed class MarkupReader : StringUtil {
   private void DecodeBuiltinEntity(StringBuilder source, int start, int end, CharBuffer output) {
     int length = end - start;
     if (length == 2 && source[start] == 'l' && source[start + 1] == 't') {
-      output.PO('<');
+      output.Append('<');
     } else if (length == 2 && source[start] == 'g' && source[start + 1] == 't') {
-      output.PO('>');
+      output.Append('>');
     } else if (length == 3 && source[start] == 'a' && source[start + 1] == 'm' && source[start + 2] == 'p') {
-      output.PO('&');
+      output.Append('&');
     } else if (length == 4 && source[start] == 'a' && source[start + 1] == 'p' && source[start + 2] == 'o' && source[start + 3] == 's') {
-      output.PO('\'');
+      output.Append('\'');
     } else if (length == 4 && source[start] == 'q' && source[start + 1] == 'u' && source[start + 2] == 'o' && source[start + 3] == 't') {
-      output.PO('"');
+      output.Append('"');
     } else if (length > 0 && source[start] == '#') {
       try {
         if (source[start+1] == 'x') {
-          output.PO((char)ByteArrayHelper.po(source.ToString(start+2, end-(start+2))));
+          output.Append((char)ByteArrayHelper.po(source.ToString(start+2, end-(start+2))));
         } else {
-          output.PO((char)int.Parse(source.ToString(start+1, end-(start+1))));
+          output.Append((char)int.Parse(source.ToString(start+1, end-(start+1))));
         }
       } catch (Exception) {}
     }
@@ -893,12 +893,12 @@ internal sealed class MarkupReader : StringUtil {
     if (buildTree || stringProcessingMode==1) DecodeBuiltinEntity(buffer, entityStart, entityEnd, result);
     // When nothing was decoded, the entity is kept as written. ';' is added back only if it was
     // the actual terminator, so "&x " yields "&x".
-    if (result.v()==0) {
+    if (result.GetLength()==0) {
       string name = this.GetTextRange(entityStart, entityEnd);
       if (!IsLenient() && ByteArrayHelper.pR(name)) throw (new ServiceException(204, "Unescaped character " + buffer[entityStart-1] + " in the XML"));
-      result.PO('&');
-      result.PO(name);
-      if (terminator == ';') result.PO(terminator);
+      result.Append('&');
+      result.Append(name);
+      if (terminator == ';') result.Append(terminator);
     }
     // The sink may replace the value, e.g. to resolve a custom entity, unless the entity event is
     // disabled.
@@ -906,7 +906,7 @@ internal sealed class MarkupReader : StringUtil {
       String entityName = this.GetTextRange(entityStart, entityEnd);
       ResolveEntity(entityName, result);
     }
-    return result.M();
+    return result.GetText();
   }
 
   private void ReadElementName() {
@@ -1566,7 +1566,7 @@ internal sealed class MarkupReader : StringUtil {
               // An unquoted value that begins with '&' starts collecting into entityValue, which
               // is reset first.
               hasEntityValue = true;
-              entityValue.D(0);
+              entityValue.SetLength(0);
               break;
             default:
               tokenStart = position - 1;
@@ -1617,7 +1617,7 @@ internal sealed class MarkupReader : StringUtil {
               // same value append to it.
               if (!hasEntityValue) {
                 hasEntityValue = true;
-                entityValue.D(0);
+                entityValue.SetLength(0);
               }
               tokenEnd = position - 1;
               entityStart = position;
@@ -1639,7 +1639,7 @@ internal sealed class MarkupReader : StringUtil {
             if (ch == '&' && !treatEntityAsText) {
               if (!hasEntityValue) {
                 hasEntityValue = true;
-                entityValue.D(0);
+                entityValue.SetLength(0);
               }
               tokenEnd = position - 1;
               entityStart = position;
@@ -1729,8 +1729,8 @@ internal sealed class MarkupReader : StringUtil {
               string unquotedEntity = this.ExpandEntity(ch);
               // Text before the entity in an unquoted value is appended before the expansion. A
               // ';' then restarts the token after it.
-              if (tokenEnd > tokenStart) entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(unquotedEntity);
+              if (tokenEnd > tokenStart) entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(unquotedEntity);
               state = 7;
               if (ch != ';') {
                 position--;
@@ -1750,8 +1750,8 @@ internal sealed class MarkupReader : StringUtil {
               eventEnd = position;
               entityEnd = position-1;
               string singleQuotedEntity = this.ExpandEntity(ch);
-              entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(singleQuotedEntity);
+              entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(singleQuotedEntity);
               // The literal part has been copied into entityValue, so the range is reset. It
               // restarts after ';', or at the terminator when that character is re-read.
               tokenEnd = tokenStart = entityEnd;
@@ -1774,8 +1774,8 @@ internal sealed class MarkupReader : StringUtil {
               eventEnd = position;
               entityEnd = position-1;
               string doubleQuotedEntity = this.ExpandEntity(ch);
-              entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(doubleQuotedEntity);
+              entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(doubleQuotedEntity);
               tokenEnd = tokenStart = entityEnd;
               state = 12;
               if (ch != ';') {
@@ -2020,10 +2020,10 @@ internal sealed class MarkupReader : StringUtil {
   /// </summary>
   public void ResolveEntity(String name, CharBuffer value) {
     if (eventSink != null) {
-      String[] result = {value.M()};
+      String[] result = {value.GetText()};
       eventSink.yu(name, result);
-      value.D(0);
-      value.PO(result[0]);
+      value.SetLength(0);
+      value.Append(result[0]);
     }
   }
 

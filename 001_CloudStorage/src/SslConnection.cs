@@ -1340,18 +1340,18 @@ namespace CloudStorage {
                 reader.fj(reader.n());
                 // The cipher suite list length is in bytes, and each suite is 2 bytes.
                 int count = (int) reader.D() / 2;
-                text.PO("Cipher Suites:\r\n    ");
+                text.Append("Cipher Suites:\r\n    ");
                 for (int i = 0; i < count; ++i) {
                     int cipher = (int) reader.D() & 0xFFFF;
                     if (i > 0) {
-                        text.PO(";\r\n    ");
+                        text.Append(";\r\n    ");
                     }
-                    text.PO(CipherSuiteNames2.H(cipher));
+                    text.Append(CipherSuiteNames2.H(cipher));
                 }
             } catch {
-                text.D(0);
+                text.SetLength(0);
             }
-            return text.M();
+            return text.GetText();
         }
 
         private string DescribeSelectedCipher(byte[] rv) {
@@ -1369,8 +1369,8 @@ namespace CloudStorage {
                 reader.fj(32);
                 reader.fj(reader.n());
                 int suite = (int) reader.D() & 0xFFFF;
-                text.PO("Selected Cipher Suite: ");
-                text.PO(CipherSuiteNames2.H(suite));
+                text.Append("Selected Cipher Suite: ");
+                text.Append(CipherSuiteNames2.H(suite));
                 string suite_name = CipherSuiteNames2.H(suite);
                 try {
                     // Keeps the name before " (". If there is no parenthesis, Substring throws and
@@ -1381,9 +1381,9 @@ namespace CloudStorage {
                 } catch (Exception) {
                 }
             } catch {
-                text.D(0);
+                text.SetLength(0);
             }
-            return text.M();
+            return text.GetText();
         }
 
         private string DescribeTlsVersion(byte[] rv) {
@@ -1393,28 +1393,28 @@ namespace CloudStorage {
                 reader.C(rv);
                 reader.n();
                 int version = (int) reader.D();
-                text.PO("Selected TLS Version: ");
+                text.Append("Selected TLS Version: ");
                 switch (version) {
                     case TLS1_2_VERSION:
-                        text.PO("TLS1.2");
+                        text.Append("TLS1.2");
                         break;
                     case TLS1_1_VERSION:
-                        text.PO("TLS1.1");
+                        text.Append("TLS1.1");
                         break;
                     case TLS1_0_VERSION:
-                        text.PO("TLS1.0");
+                        text.Append("TLS1.0");
                         break;
                     case SSL3_0_VERSION:
-                        text.PO("SSL3.0");
+                        text.Append("SSL3.0");
                         break;
                     default:
-                        text.PO("Unknown (" + version.ToString() + ")");
+                        text.Append("Unknown (" + version.ToString() + ")");
                         break;
                 }
             } catch {
-                text.D(0);
+                text.SetLength(0);
             }
-            return text.M();
+            return text.GetText();
         }
 
         /// <summary>

@@ -13,7 +13,7 @@ namespace CloudStorage {
 		public TextBuilder Append(string text) { sb.Append(text); return this; }
 		public TextBuilder Append(char c) { sb.Append(c); return this; }
 		/// <summary>Inserts chars at index.</summary>
-		public void W(int index, char[] chars) { sb.Insert(index, chars); }
+		public void Insert(int index, char[] chars) { sb.Insert(index, chars); }
 		public void SetLength(int length) { sb.Length = length; }
 		public int GetLength() { return sb.Length; }
 		public string GetText() { return sb.ToString(); }
@@ -28,14 +28,14 @@ namespace CloudStorage {
 		public CharBuffer(int capacity) { sb = new StringBuilder(Math.Max(0, capacity)); }
 		public CharBuffer(string text) { sb = new StringBuilder(text); }
 
-		public void PO(string text) { sb.Append(text); }
-		public void PO(char c) { sb.Append(c); }
+		public void Append(string text) { sb.Append(text); }
+		public void Append(char c) { sb.Append(c); }
 		/// <summary>Inserts chars at index.</summary>
-		public void r(int index, char[] chars) { sb.Insert(index, chars); }
+		public void Insert(int index, char[] chars) { sb.Insert(index, chars); }
 		/// <summary>Sets the length (0 empties it).</summary>
-		public void D(int length) { sb.Length = length; }
-		public int v() { return sb.Length; }
-		public string M() { return sb.ToString(); }
+		public void SetLength(int length) { sb.Length = length; }
+		public int GetLength() { return sb.Length; }
+		public string GetText() { return sb.ToString(); }
 		public override string ToString() { return sb.ToString(); }
 	}
 
@@ -48,9 +48,7 @@ namespace CloudStorage {
 		public NameValuePair(string name, string value) { this.name = name ?? ""; this.value = value ?? ""; }
 
 		public string GetName() { return name; }
-		public string b() { return name; }
 		public string GetValue() { return value; }
-		public string n() { return value; }
 		public void SetName(string text) { name = text ?? ""; }
 		public void SetValue(string text) { value = text ?? ""; }
 		/// <summary>Orders by name, then value (ordinal; case-insensitive unless caseSensitive).</summary>

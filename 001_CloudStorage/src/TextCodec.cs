@@ -452,7 +452,7 @@ namespace CloudStorage
                             {
                                 pos -= 1;
                             }
-                            text = HeaderFileName(name.M() + ByteArrayHelper.jx(text, 0, pos));
+                            text = HeaderFileName(name.GetText() + ByteArrayHelper.jx(text, 0, pos));
                             if (fileName.EndsWith(StringUtil.pkh, StringComparison.Ordinal))
                             {
                                 fileName += text;
@@ -465,7 +465,7 @@ namespace CloudStorage
                         }
 
                         int length = text.Length;
-                        name.PO(ByteArrayHelper.jx(text, 0, length - 1));
+                        name.Append(ByteArrayHelper.jx(text, 0, length - 1));
                         text = ReadHeaderChunk(length - 1, 1);
                         if (text.Length == 1)
                         {
@@ -2305,42 +2305,42 @@ namespace CloudStorage
                 {
                     if (c == ';')
                     {
-                        string name = entity.M();                        
+                        string name = entity.GetText();                        
                         if (name.StartsWith("#", StringComparison.Ordinal))
                         {
                             int code = int.Parse(ByteArrayHelper.eM(name, 1));
-                            result.PO(FromCodePoint(code));
+                            result.Append(FromCodePoint(code));
                         }
                         else if (ByteArrayHelper.ea(name, "lt"))
                         {
-                            result.PO('<');
+                            result.Append('<');
                         }
                         else if (ByteArrayHelper.ea(name, "gt"))
                         {
-                            result.PO('>');
+                            result.Append('>');
                         }
                         else if (ByteArrayHelper.ea(name, "apos"))
                         {
-                            result.PO('\'');
+                            result.Append('\'');
                         }
                         else if (ByteArrayHelper.ea(name, "quot"))
                         {
-                            result.PO('\"');
+                            result.Append('\"');
                         }
                         else if (ByteArrayHelper.ea(name, "amp"))
                         {
-                            result.PO('&');
+                            result.Append('&');
                         }
                         else if (ByteArrayHelper.ea(name, "gt"))
                         {
-                            result.PO('>');
+                            result.Append('>');
                         }
                         inEntity = false;
-                        entity.D(0);   // reinit
+                        entity.SetLength(0);   // reinit
                     }					
                     else
                     {
-                        entity.PO(c);
+                        entity.Append(c);
                     }
                 }
                 else
@@ -2351,14 +2351,14 @@ namespace CloudStorage
                     }
                     else
                     {
-                        result.PO(c);
+                        result.Append(c);
                     }
                 }
             }
 
-            if (entity.v() > 0) result.PO(entity.M());
+            if (entity.GetLength() > 0) result.Append(entity.GetText());
 
-            output.Write(TextConverter.T(result.M()));
+            output.Write(TextConverter.T(result.GetText()));
         }
 
         void EncodeXml()
@@ -2384,19 +2384,19 @@ namespace CloudStorage
                 {
                     if (c < 256 || idx >= text.Length - 1)
                     {
-                        result.PO("&#" + ((int)c).ToString() + ";");
+                        result.Append("&#" + ((int)c).ToString() + ";");
                     }
                     else if (idx < text.Length - 1)
                     {
                         char next = text[idx + 1];
                         if (char.IsSurrogatePair(c, next))
                         {
-                            result.PO("&#" + ToCodePoint(c, next) + ";");
+                            result.Append("&#" + ToCodePoint(c, next) + ";");
                             idx++;
                         }
                         else
                         {
-                            result.PO("&#" + ((int)c).ToString() + ";");
+                            result.Append("&#" + ((int)c).ToString() + ";");
                         }
                     }
                 }
@@ -2404,35 +2404,35 @@ namespace CloudStorage
                 {
                     if (c == '\t' || c == '\n' || c == '\r')
                     {
-                        result.PO(c);
+                        result.Append(c);
                     }
                     else
                     {
                         switch (c)
                         {
                             case '<':
-                                result.PO("&lt;");
+                                result.Append("&lt;");
                                 break;
                             case '>':
-                                result.PO("&gt;");
+                                result.Append("&gt;");
                                 break;
                             case '\'':
-                                result.PO("&apos;");
+                                result.Append("&apos;");
                                 break;
                             case '\"':
-                                result.PO("&quot;");
+                                result.Append("&quot;");
                                 break;
                             case '&':
-                                result.PO("&amp;");
+                                result.Append("&amp;");
                                 break;
                             default:
-                                result.PO(c);
+                                result.Append(c);
                                 break;
                         }
                     }
                 }
             }
-            output.Write(ByteArrayHelper.pM(result.M()));
+            output.Write(ByteArrayHelper.pM(result.GetText()));
         }
 
         static int ToCodePoint(char high, char low)
@@ -2585,7 +2585,7 @@ namespace CloudStorage
             }
             for (pos = 0; pos < lastDash; ++pos) {
                 if (text[pos] >= 128) throw new ServiceException(202, "Invalid input.");
-                result.PO(text[pos]);
+                result.Append(text[pos]);
             }
 
             int inputPos = lastDash > 0 ? lastDash + 1 : 0;
@@ -2609,14 +2609,14 @@ namespace CloudStorage
                     if (weight > int.MaxValue / (36 - t)) throw new ServiceException(202, "Punycode overflow");
                     weight *= (36 - t);
                 }
-                bias = Adapt(pos - oldPos, result.v() + 1, oldPos == 0);
-                if (pos / (result.v() + 1) > int.MaxValue - n) throw new ServiceException(202, "Punycode overflow");
-                n += pos / (result.v() + 1);
-                pos %= (result.v() + 1);
-                result.r(pos, new char[] { ((char)n) });
+                bias = Adapt(pos - oldPos, result.GetLength() + 1, oldPos == 0);
+                if (pos / (result.GetLength() + 1) > int.MaxValue - n) throw new ServiceException(202, "Punycode overflow");
+                n += pos / (result.GetLength() + 1);
+                pos %= (result.GetLength() + 1);
+                result.Insert(pos, new char[] { ((char)n) });
                 pos++;
             }
-            return result.M();
+            return result.GetText();
         }
 
         static int DecodeDigit(int c)
@@ -2666,7 +2666,7 @@ namespace CloudStorage
             {
                 if (useStreams) UpdateProgress();
                 c = source.ReadByte();
-                if (c < 0) return result.M();
+                if (c < 0) return result.GetText();
 
                 byte b = (byte)(c & 0x7f);
                 if (!inBase64 && b == markers[0])
@@ -2679,7 +2679,7 @@ namespace CloudStorage
                     inBase64 = false;
                     if (base64.K() == 0)
                     {
-                        if (useStreams) output.Write(markers[0]); else result.PO((char)(markers[0] & 0xff));
+                        if (useStreams) output.Write(markers[0]); else result.Append((char)(markers[0] & 0xff));
                     }
                     else
                     {
@@ -2694,16 +2694,16 @@ namespace CloudStorage
                         CharBuffer chars = new CharBuffer();
                         for (int j = 0; j < bytes.Length; j += 2)
                         {
-                            chars.PO((char)(((bytes[j] & 0xff) << 8) | bytes[j + 1] & 0xff));
+                            chars.Append((char)(((bytes[j] & 0xff) << 8) | bytes[j + 1] & 0xff));
                         }
-                        if (useStreams) output.Write(ByteArrayHelper.pM(chars.M())); else result.PO(chars.M());
+                        if (useStreams) output.Write(ByteArrayHelper.pM(chars.GetText())); else result.Append(chars.GetText());
                     }
                 }
                 else
                 {
                     if (inBase64 == false)
                     {
-                        if (useStreams) output.Write(b); else result.PO((char)(b & 0xff));
+                        if (useStreams) output.Write(b); else result.Append((char)(b & 0xff));
                     }
                     else
                     {
@@ -2907,17 +2907,17 @@ namespace CloudStorage
             CharBuffer text = new CharBuffer("=ybegin");
             if (part > 0)
             {
-                text.PO(" part=" + part.ToString());
+                text.Append(" part=" + part.ToString());
             }
 
-            text.PO(" line=" + line.ToString());
-            text.PO(" size=" + size.ToString());
+            text.Append(" line=" + line.ToString());
+            text.Append(" size=" + size.ToString());
 
             if (name.Length > 0)
             {
-                text.PO(" name=" + name);
+                text.Append(" name=" + name);
             }
-            return text.M();
+            return text.GetText();
         }
 
         string YencEndLine(long size, CrcState crc)

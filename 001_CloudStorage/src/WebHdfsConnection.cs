@@ -528,7 +528,7 @@ namespace CloudStorage {
 			int i = 0;
 			while (i < customParams.Count) {
 				NameValuePair param = (NameValuePair) customParams[i];
-				if (!skipExisting || !JX(rda, param.b())) Jm(param.b(), param.n());
+				if (!skipExisting || !JX(rda, param.GetName())) Jm(param.GetName(), param.GetValue());
 				i++;
 			}
 		}
@@ -567,9 +567,9 @@ namespace CloudStorage {
 			for (int j = 0; j < rda.Count; j++) {
 				NameValuePair param = (NameValuePair) rda[j];
 				result.Append(j > 0 ? '&' : '?');
-				result.AppendUrlEncoded(param.b());
+				result.AppendUrlEncoded(param.GetName());
 				result.Append('=');
-				result.AppendUrlEncoded(param.n());
+				result.AppendUrlEncoded(param.GetValue());
 			}
 		}
 		protected internal override void WriteBody(string url, int method, byte[] data, int length, bool finish) {
