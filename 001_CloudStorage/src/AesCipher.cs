@@ -22,11 +22,11 @@ namespace CloudStorage
 		} 
 		public override void GenerateKey() {
 			// Asks for KeySizeValue/8 bytes: 256/8 = 32 by default, or 16 for a 128-bit key.
-			this.O(HashFactory.mm(KeySizeValue/8));
+			this.SetKeyBytes(HashFactory.mm(KeySizeValue/8));
 		} 
 		public override void GenerateIV() {
 			// 128/8 = 16 bytes, one block.
-			GX(HashFactory.mm(BlockSizeValue/8));
+			SetIVBytes(HashFactory.mm(BlockSizeValue/8));
 		} 
 		public override ICryptoTransform CreateDecryptor(byte[] key,byte[] iv) {
 			// Mode 7 uses AesKeyWrapTransform, built from the key alone, so the IV is not passed.
@@ -47,12 +47,12 @@ namespace CloudStorage
 	[ComVisible(false)]
 	internal sealed class AesEncryptTransform : EncryptingBlockTransform{
 		internal AesEncryptTransform(byte[] key,byte[] iv,System.Security.Cryptography.CipherMode mode,System.Security.Cryptography.PaddingMode padding,int feedbackSize) : base(iv,16,16,mode,padding,feedbackSize) {
-			this.rounds=AesBlockCipher.v(key,0,key.Length,this.roundKeys,new uint[64]);
-			this.fbg=true;
-			this.p=true;
+			this.rounds=AesBlockCipher.ExpandKey(key,0,key.Length,this.roundKeys,new uint[64]);
+			this.canTransformMultiple=true;
+			this.canReuse=true;
 		} 
-		protected override void s() {
-			AesBlockCipher.J(this.fbk,this.roundKeys,this.rounds);
+		protected override void EncryptBlock() {
+			AesBlockCipher.EncryptBlock(this.block,this.roundKeys,this.rounds);
 		} 
 		private uint[] roundKeys=new uint[64];
 		private int rounds=10;
@@ -60,22 +60,22 @@ namespace CloudStorage
 	[ComVisible(false)]
 	internal sealed class AesDecryptTransform : DecryptingBlockTransform{
 		internal AesDecryptTransform(byte[] key,byte[] iv,System.Security.Cryptography.CipherMode mode,System.Security.Cryptography.PaddingMode padding,int feedbackSize) : base(iv,16,16,mode,padding,feedbackSize) {
-			// In CFB and OFB decryption reuses the encryptor's schedule and AesBlockCipher.J, since those
+			// In CFB and OFB decryption reuses the encryptor's schedule and AesBlockCipher.EncryptBlock, since those
 			// modes only run the cipher forward, and mode 6 is treated the same. Other modes take
-			// the schedule from AesBlockCipher.v's second array.
-			if (this.fbm==System.Security.Cryptography.CipherMode.CFB || this.fbm==System.Security.Cryptography.CipherMode.OFB || this.fbm==(System.Security.Cryptography.CipherMode)6) { 
-				this.rounds=AesBlockCipher.v(key,0,key.Length,this.roundKeys,new uint[64]); 
+			// the schedule from AesBlockCipher.ExpandKey's second array.
+			if (this.mode==System.Security.Cryptography.CipherMode.CFB || this.mode==System.Security.Cryptography.CipherMode.OFB || this.mode==(System.Security.Cryptography.CipherMode)6) { 
+				this.rounds=AesBlockCipher.ExpandKey(key,0,key.Length,this.roundKeys,new uint[64]); 
 			} else { 
-				this.rounds=AesBlockCipher.v(key,0,key.Length,new uint[64],this.roundKeys); 
+				this.rounds=AesBlockCipher.ExpandKey(key,0,key.Length,new uint[64],this.roundKeys); 
 			}
-			this.fbg=true;
-			this.p=true; 
+			this.canTransformMultiple=true;
+			this.canReuse=true; 
 		}
-		protected override void w() {
-			if (this.fbm==System.Security.Cryptography.CipherMode.CFB || this.fbm==System.Security.Cryptography.CipherMode.OFB || this.fbm==(System.Security.Cryptography.CipherMode)6) { 
-				AesBlockCipher.J(this.fbk,this.roundKeys,this.rounds); 
+		protected override void DecryptBlock() {
+			if (this.mode==System.Security.Cryptography.CipherMode.CFB || this.mode==System.Security.Cryptography.CipherMode.OFB || this.mode==(System.Security.Cryptography.CipherMode)6) { 
+				AesBlockCipher.EncryptBlock(this.block,this.roundKeys,this.rounds); 
 			} else { 
-				AesBlockCipher.p(this.fbk,this.roundKeys,this.rounds); 
+				AesBlockCipher.DecryptBlock(this.block,this.roundKeys,this.rounds); 
 			}
 		}
 		private uint[] roundKeys=new uint[64];

@@ -3,12 +3,12 @@ using System.IO;
 using System.Security.Cryptography;
 
 namespace CloudStorage {
-	/// <summary>The managed block cipher base of AesCipher: key (O) and IV (GX) setters over SymmetricAlgorithm.</summary>
+	/// <summary>The managed block cipher base of AesCipher: key (SetKeyBytes) and IV (SetIVBytes) setters over SymmetricAlgorithm.</summary>
 	internal abstract class BlockCipherAlgorithm : SymmetricAlgorithm {
 		/// <summary>Sets the key.</summary>
-		protected void O(byte[] key) { KeyValue = key; KeySizeValue = key.Length * 8; }
+		protected void SetKeyBytes(byte[] key) { KeyValue = key; KeySizeValue = key.Length * 8; }
 		/// <summary>Sets the IV.</summary>
-		protected void GX(byte[] iv) { IVValue = iv; }
+		protected void SetIVBytes(byte[] iv) { IVValue = iv; }
 		/// <summary>The mode: the framework's modes, 6 (counter) and 7 (key wrap).</summary>
 		public override CipherMode Mode {
 			get { return ModeValue; }
@@ -16,12 +16,12 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>A block cipher transform in a mode (ECB, CBC, CFB, OFB, 6: CTR) with padding. fbk is the block the
-	/// cipher works on in place; fbg and p are the multiple-block and reuse flags.</summary>
+	/// <summary>A block cipher transform in a mode (ECB, CBC, CFB, OFB, 6: CTR) with padding. block is the block the
+	/// cipher works on in place; canTransformMultiple and canReuse are the multiple-block and reuse flags.</summary>
 	internal abstract class BlockModeTransform : ICryptoTransform {
-		protected internal readonly CipherMode fbm;
-		protected internal byte[] fbk;
-		protected internal bool fbg, p;
+		protected internal readonly CipherMode mode;
+		protected internal byte[] block;
+		protected internal bool canTransformMultiple, canReuse;
 		private readonly PaddingMode padding;
 		private readonly int blockSize, unit;
 		private readonly byte[] iv;
@@ -31,52 +31,52 @@ namespace CloudStorage {
 		private byte[] held;
 
 		protected BlockModeTransform(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize, bool encrypting) {
-			fbm = mode;
+			this.mode = mode;
 			this.padding = padding;
 			blockSize = inputBlockSize;
 			this.encrypting = encrypting;
 			unit = mode == CipherMode.CFB ? Math.Max(1, feedbackSize / 8) : blockSize;
 			this.iv = iv == null ? new byte[blockSize] : (byte[])iv.Clone();
-			fbk = new byte[blockSize];
+			block = new byte[blockSize];
 			Reset();
 		}
 		private void Reset() { register = (byte[])iv.Clone(); keystreamUsed = blockSize; held = null; }
 
-		/// <summary>Runs the cipher on fbk in its own direction.</summary>
+		/// <summary>Runs the cipher on block in its own direction.</summary>
 		protected abstract void Cipher();
-		/// <summary>Runs the forward (encrypting) cipher on fbk.</summary>
+		/// <summary>Runs the forward (encrypting) cipher on block.</summary>
 		protected abstract void Forward();
 
 		public int InputBlockSize { get { return unit; } }
 		public int OutputBlockSize { get { return unit; } }
-		public bool CanTransformMultipleBlocks { get { return fbg; } }
-		public bool CanReuseTransform { get { return p; } }
-		public void Dispose() { Array.Clear(fbk, 0, fbk.Length); }
+		public bool CanTransformMultipleBlocks { get { return canTransformMultiple; } }
+		public bool CanReuseTransform { get { return canReuse; } }
+		public void Dispose() { Array.Clear(block, 0, block.Length); }
 
-		private bool Padded() { return padding != PaddingMode.None && fbm != CipherMode.OFB && (int)fbm != 6; }
+		private bool Padded() { return padding != PaddingMode.None && mode != CipherMode.OFB && (int)mode != 6; }
 
 		private void Process(byte[] input, int offset, int count, Stream output) {
 			for (int i = 0; i < count;) {
-				switch (fbm) {
+				switch (mode) {
 				case CipherMode.ECB:
 				case CipherMode.CBC: {
-					Array.Copy(input, offset + i, fbk, 0, blockSize);
-					byte[] saved = (byte[])fbk.Clone();
-					if (fbm == CipherMode.CBC && encrypting) for (int k = 0; k < blockSize; k++) fbk[k] ^= register[k];
+					Array.Copy(input, offset + i, block, 0, blockSize);
+					byte[] saved = (byte[])block.Clone();
+					if (mode == CipherMode.CBC && encrypting) for (int k = 0; k < blockSize; k++) block[k] ^= register[k];
 					Cipher();
-					if (fbm == CipherMode.CBC) {
-						if (encrypting) register = (byte[])fbk.Clone();
-						else { for (int k = 0; k < blockSize; k++) fbk[k] ^= register[k]; register = saved; }
+					if (mode == CipherMode.CBC) {
+						if (encrypting) register = (byte[])block.Clone();
+						else { for (int k = 0; k < blockSize; k++) block[k] ^= register[k]; register = saved; }
 					}
-					output.Write(fbk, 0, blockSize);
+					output.Write(block, 0, blockSize);
 					i += blockSize;
 					break;
 				}
 				case CipherMode.CFB: {
-					Array.Copy(register, fbk, blockSize);
+					Array.Copy(register, block, blockSize);
 					Forward();
 					byte[] outUnit = new byte[unit];
-					for (int k = 0; k < unit && i + k < count; k++) outUnit[k] = (byte)(input[offset + i + k] ^ fbk[k]);
+					for (int k = 0; k < unit && i + k < count; k++) outUnit[k] = (byte)(input[offset + i + k] ^ block[k]);
 					byte[] cipherUnit = encrypting ? outUnit : Slice(input, offset + i, unit);
 					Array.Copy(register, unit, register, 0, blockSize - unit);
 					Array.Copy(cipherUnit, 0, register, blockSize - unit, unit);
@@ -87,13 +87,13 @@ namespace CloudStorage {
 				}
 				default: { // OFB and CTR (6): a keystream from the register
 					if (keystreamUsed == blockSize) {
-						Array.Copy(register, fbk, blockSize);
+						Array.Copy(register, block, blockSize);
 						Forward();
-						if (fbm == CipherMode.OFB) register = (byte[])fbk.Clone();
+						if (mode == CipherMode.OFB) register = (byte[])block.Clone();
 						else for (int k = blockSize - 1; k >= 0 && ++register[k] == 0; k--) { }
 						keystreamUsed = 0;
 					}
-					output.WriteByte((byte)(input[offset + i] ^ fbk[keystreamUsed++]));
+					output.WriteByte((byte)(input[offset + i] ^ block[keystreamUsed++]));
 					i++;
 					break;
 				}
@@ -131,7 +131,7 @@ namespace CloudStorage {
 				else if (padding == PaddingMode.Zeros && data.Length % blockSize == 0) p = new byte[0];
 				data = Concat(data, p);
 			} else if (!encrypting && Padded() && held != null) data = Concat(held, data);
-			if ((fbm == CipherMode.ECB || fbm == CipherMode.CBC) && data.Length % blockSize != 0) throw new CryptographicException("The data length is not a multiple of the block size.");
+			if ((mode == CipherMode.ECB || mode == CipherMode.CBC) && data.Length % blockSize != 0) throw new CryptographicException("The data length is not a multiple of the block size.");
 			Process(data, 0, data.Length, ms);
 			byte[] r = ms.ToArray();
 			if (!encrypting && Padded() && r.Length > 0 && padding != PaddingMode.Zeros) {
@@ -146,25 +146,25 @@ namespace CloudStorage {
 		private static byte[] Concat(byte[] a, byte[] b) { byte[] r = new byte[a.Length + b.Length]; Array.Copy(a, r, a.Length); Array.Copy(b, 0, r, a.Length, b.Length); return r; }
 	}
 
-	/// <summary>The encrypting transform base: s() enciphers fbk.</summary>
+	/// <summary>The encrypting transform base: EncryptBlock() enciphers block.</summary>
 	internal abstract class EncryptingBlockTransform : BlockModeTransform {
 		protected EncryptingBlockTransform(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
 			: base(iv, inputBlockSize, outputBlockSize, mode, padding, feedbackSize, true) { }
-		protected abstract void s();
-		protected override void Cipher() { s(); }
-		protected override void Forward() { s(); }
+		protected abstract void EncryptBlock();
+		protected override void Cipher() { EncryptBlock(); }
+		protected override void Forward() { EncryptBlock(); }
 	}
 
-	/// <summary>The decrypting transform base: w() deciphers fbk (in CFB, OFB and CTR it runs the cipher forward).</summary>
+	/// <summary>The decrypting transform base: DecryptBlock() deciphers block (in CFB, OFB and CTR it runs the cipher forward).</summary>
 	internal abstract class DecryptingBlockTransform : BlockModeTransform {
 		protected DecryptingBlockTransform(byte[] iv, int inputBlockSize, int outputBlockSize, CipherMode mode, PaddingMode padding, int feedbackSize)
 			: base(iv, inputBlockSize, outputBlockSize, mode, padding, feedbackSize, false) { }
-		protected abstract void w();
-		protected override void Cipher() { w(); }
-		protected override void Forward() { w(); }
+		protected abstract void DecryptBlock();
+		protected override void Cipher() { DecryptBlock(); }
+		protected override void Forward() { DecryptBlock(); }
 	}
 
-	/// <summary>The AES block cipher (FIPS 197): key schedules (v), and one block enciphered (J) or deciphered (p) in place.</summary>
+	/// <summary>The AES block cipher (FIPS 197): key schedules (ExpandKey), and one block enciphered (EncryptBlock) or deciphered (DecryptBlock) in place.</summary>
 	internal static class AesBlockCipher {
 		private static readonly byte[] Sbox = new byte[256], InvSbox = new byte[256];
 		static AesBlockCipher() {
@@ -186,7 +186,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Expands key[offset, offset+length) into the encryption and decryption round keys (4 words a round); returns the rounds.</summary>
-		public static int v(byte[] key, int offset, int length, uint[] encKeys, uint[] decKeys) {
+		public static int ExpandKey(byte[] key, int offset, int length, uint[] encKeys, uint[] decKeys) {
 			int nk = length / 4;
 			if (length != 16 && length != 24 && length != 32) throw new CryptographicException("Invalid AES key size.");
 			int rounds = nk + 6, total = 4 * (rounds + 1);
@@ -209,7 +209,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Enciphers the 16-byte block in place.</summary>
-		public static void J(byte[] s, uint[] keys, int rounds) {
+		public static void EncryptBlock(byte[] s, uint[] keys, int rounds) {
 			AddRoundKey(s, keys, 0);
 			for (int r = 1; r <= rounds; r++) {
 				for (int i = 0; i < 16; i++) s[i] = Sbox[s[i]];
@@ -227,7 +227,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Deciphers the 16-byte block in place with the decryption round keys (the encryption keys in reverse round order).</summary>
-		public static void p(byte[] s, uint[] keys, int rounds) {
+		public static void DecryptBlock(byte[] s, uint[] keys, int rounds) {
 			AddRoundKey(s, keys, 0);
 			for (int r = 1; r <= rounds; r++) {
 				byte[] t = (byte[])s.Clone();
@@ -250,7 +250,7 @@ namespace CloudStorage {
 		private readonly uint[] encKeys = new uint[64], decKeys = new uint[64];
 		private readonly int rounds;
 		private readonly bool wrap;
-		public AesKeyWrapTransform(byte[] key, bool encrypt) { rounds = AesBlockCipher.v(key, 0, key.Length, encKeys, decKeys); wrap = encrypt; }
+		public AesKeyWrapTransform(byte[] key, bool encrypt) { rounds = AesBlockCipher.ExpandKey(key, 0, key.Length, encKeys, decKeys); wrap = encrypt; }
 		public int InputBlockSize { get { return 8; } }
 		public int OutputBlockSize { get { return 8; } }
 		public bool CanTransformMultipleBlocks { get { return false; } }
@@ -272,7 +272,7 @@ namespace CloudStorage {
 				for (int i = 0; i < n; i++) { r[i] = new byte[8]; Array.Copy(inputBuffer, inputOffset + 8 * i, r[i], 0, 8); }
 				for (int j = 0; j < 6; j++) for (int i = 0; i < n; i++) {
 					Array.Copy(a, b, 8); Array.Copy(r[i], 0, b, 8, 8);
-					AesBlockCipher.J(b, encKeys, rounds);
+					AesBlockCipher.EncryptBlock(b, encKeys, rounds);
 					long t = (long)n * j + i + 1;
 					Array.Copy(b, a, 8);
 					for (int k = 0; k < 8; k++) a[7 - k] ^= (byte)(t >> (8 * k));
@@ -289,7 +289,7 @@ namespace CloudStorage {
 				long t = (long)n * j + i + 1;
 				for (int k = 0; k < 8; k++) a[7 - k] ^= (byte)(t >> (8 * k));
 				Array.Copy(a, b, 8); Array.Copy(r[i], 0, b, 8, 8);
-				AesBlockCipher.p(b, decKeys, rounds);
+				AesBlockCipher.DecryptBlock(b, decKeys, rounds);
 				Array.Copy(b, a, 8);
 				Array.Copy(b, 8, r[i], 0, 8);
 			}

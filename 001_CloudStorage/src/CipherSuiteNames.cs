@@ -237,9 +237,9 @@ namespace CloudStorage {
 		private readonly int rounds;
 		private readonly ulong hHi, hLo;
 		public GcmCipher(byte[] key) {
-			rounds = AesBlockCipher.v(key, 0, key.Length, keys, unused);
+			rounds = AesBlockCipher.ExpandKey(key, 0, key.Length, keys, unused);
 			byte[] h = new byte[16];
-			AesBlockCipher.J(h, keys, rounds);
+			AesBlockCipher.EncryptBlock(h, keys, rounds);
 			hHi = ToU64(h, 0); hLo = ToU64(h, 8);
 		}
 		private static ulong ToU64(byte[] b, int o) { ulong r = 0; for (int i = 0; i < 8; i++) r = r << 8 | b[o + i]; return r; }
@@ -277,14 +277,14 @@ namespace CloudStorage {
 				uint c = (uint)(i / 16 + 2);
 				counter[12] = (byte)(c >> 24); counter[13] = (byte)(c >> 16); counter[14] = (byte)(c >> 8); counter[15] = (byte)c;
 				byte[] ks = (byte[])counter.Clone();
-				AesBlockCipher.J(ks, keys, rounds);
+				AesBlockCipher.EncryptBlock(ks, keys, rounds);
 				for (int k = 0; k < 16 && i + k < input.Length; k++) output[i + k] = (byte)(input[i + k] ^ ks[k]);
 			}
 			return output;
 		}
 		private byte[] Tag(byte[] nonce, byte[] aad, byte[] cipherText) {
 			byte[] j0 = new byte[16]; Array.Copy(nonce, j0, 12); j0[15] = 1;
-			AesBlockCipher.J(j0, keys, rounds);
+			AesBlockCipher.EncryptBlock(j0, keys, rounds);
 			byte[] s = Ghash(aad, cipherText);
 			for (int i = 0; i < 16; i++) s[i] ^= j0[i];
 			return s;
