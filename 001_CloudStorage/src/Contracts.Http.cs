@@ -348,15 +348,15 @@ namespace CloudStorage {
 
 	/// <summary>Cipher and hash helpers of the transfer encryption (TransferBase).</summary>
 	internal static class TransferCrypto {
-		public static void f(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
-		public static void R(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
+		public static void SetMode(SymmetricAlgorithm algorithm, CipherMode mode) { algorithm.Mode = mode; }
+		public static void SetPadding(SymmetricAlgorithm algorithm, PaddingMode padding) { algorithm.Padding = padding; }
 		/// <summary>Sets the key from raw chars (one byte each).</summary>
-		public static void H(SymmetricAlgorithm algorithm, string key) { algorithm.Key = TextFormat.RawBytes(key); }
-		public static int H(SymmetricAlgorithm algorithm) { return algorithm.BlockSize; }
+		public static void SetKey(SymmetricAlgorithm algorithm, string key) { algorithm.Key = TextFormat.RawBytes(key); }
+		public static int GetBlockSize(SymmetricAlgorithm algorithm) { return algorithm.BlockSize; }
 		/// <summary>Sets the IV from raw chars (one byte each).</summary>
-		public static void M(SymmetricAlgorithm algorithm, string iv) { algorithm.IV = TextFormat.RawBytes(iv); }
+		public static void SetIV(SymmetricAlgorithm algorithm, string iv) { algorithm.IV = TextFormat.RawBytes(iv); }
 		/// <summary>A hash algorithm by name; kind 1 the managed one, 2 the FIPS (CNG) one, 3 the platform's (CSP).</summary>
-		public static HashAlgorithm p(string name, int kind) {
+		public static HashAlgorithm CreateHash(string name, int kind) {
 			switch ((name ?? "").Replace("-", "").ToLowerInvariant()) {
 				case "md5": return kind == 2 ? (HashAlgorithm)new MD5Cng() : new MD5CryptoServiceProvider();
 				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : (HashAlgorithm)new SHA1Managed();
@@ -367,7 +367,7 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>A cipher by name; the ciphers that .NET does not carry are refused.</summary>
-		public static SymmetricAlgorithm T(string name) {
+		public static SymmetricAlgorithm CreateCipher(string name) {
 			switch ((name ?? "").ToLowerInvariant()) {
 				case "aes": return Aes.Create();
 				case "des": return DES.Create();
@@ -378,13 +378,13 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>The digest of data (a string of raw chars or a byte array).</summary>
-		public static byte[] T(string algorithm, object data) {
+		public static byte[] ComputeHash(string algorithm, object data) {
 			byte[] bytes = data as byte[] ?? TextFormat.RawBytes(data == null ? "" : data.ToString());
-			using (HashAlgorithm hash = p(algorithm, 1)) return hash.ComputeHash(bytes);
+			using (HashAlgorithm hash = CreateHash(algorithm, 1)) return hash.ComputeHash(bytes);
 		}
-		public static int v(SymmetricAlgorithm algorithm) { return algorithm.KeySize; }
+		public static int GetKeySize(SymmetricAlgorithm algorithm) { return algorithm.KeySize; }
 		/// <summary>PBKDF2 with the named HMAC: length bytes from the password (raw chars or bytes) and salt.</summary>
-		public static byte[] Y(int iterations, string prf, object password, byte[] salt, int length) {
+		public static byte[] DeriveKey(int iterations, string prf, object password, byte[] salt, int length) {
 			byte[] secret = password as byte[] ?? TextFormat.RawBytes(password == null ? "" : password.ToString());
 			HashAlgorithmName hashName;
 			switch ((prf ?? "").ToUpperInvariant()) {

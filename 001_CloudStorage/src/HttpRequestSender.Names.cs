@@ -559,6 +559,6 @@ namespace CloudStorage {
 	/// <summary>The response phases that the HTTP/2 request waits for.</summary>
 	internal static class ResponsePhases {
 		/// <summary>The response is complete.</summary>
-		public const int gbr = 4;
+		public const int Complete = 4;
 	}
 }

@@ -385,7 +385,7 @@ internal partial class HttpRequestSender : FormUploader
                 owner.pp("Request Sent", "Info");
                 await owner.oh(true);
                 // Loops on k until the connection closes or foj reaches gbr.
-                while (owner.Am() && owner.foj != ResponsePhases.gbr)
+                while (owner.Am() && owner.foj != ResponsePhases.Complete)
                 {
                     await owner.k();
                 }

@@ -28,7 +28,7 @@ namespace CloudStorage
 		{
 			long u = c.r();
 			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.v());
-			this.SentPackets.C(u, (object)p1);
+			this.SentPackets.Insert(u, (object)p1);
 			if (u > this.LargestSent)
 			{
 				this.LargestSent = u;
@@ -84,18 +84,18 @@ namespace CloudStorage
 		public SentPacketInfo DequeueFirstAckEliciting()
 		{
 			KeyOrderedList.PacketNode node;
-			node = this.SentPackets.C();
+			node = this.SentPackets.First();
 			while (node != null)
 			{
-				SentPacketInfo pO1 = (SentPacketInfo)node.v;
+				SentPacketInfo pO1 = (SentPacketInfo)node.Value;
 				if (!pO1.x)
 				{
-					node = node.p;
+					node = node.Next;
 					continue;
 				}
 				else
 				{
-					this.SentPackets.x(node);
+					this.SentPackets.Remove(node);
 					// The packet leaves the loss accounting here (it is sent again under a new number).
 					this.sendManager.C.OnPacketRemoved(pO1);
 					return pO1;
@@ -108,12 +108,12 @@ namespace CloudStorage
 		{
 			this.ackedPackets.Clear();
 			KeyOrderedList.PacketNode node;
-			node = this.SentPackets.C();
+			node = this.SentPackets.First();
 			if (node == null)
 			{
 				return this.ackedPackets;
 			}
-			SentPacketInfo pO1 = (SentPacketInfo)node.v;
+			SentPacketInfo pO1 = (SentPacketInfo)node.Value;
 			int i = p.AckRanges.Length - 2;
 			while (node != null && !(i < 0))
 			{
@@ -127,13 +127,13 @@ namespace CloudStorage
 					{
 						this.ackedPackets.Add((object)pO1);
 						last = node;
-						node = node.p;
+						node = node.Next;
 						if (node != null)
 						{
-							pO1 = (SentPacketInfo)node.v;
+							pO1 = (SentPacketInfo)node.Value;
 						}
 					}
-					this.SentPackets.p(first, last);
+					this.SentPackets.RemoveRange(first, last);
 					i -= 2;
 				}
 				else if (pO1.W > rangeEnd)
@@ -144,10 +144,10 @@ namespace CloudStorage
 				{
 					while (node != null && pO1.W < rangeStart)
 					{
-						node = node.p;
+						node = node.Next;
 						if (node != null)
 						{
-							pO1 = (SentPacketInfo)node.v;
+							pO1 = (SentPacketInfo)node.Value;
 						}
 					}
 				}
@@ -163,19 +163,19 @@ namespace CloudStorage
 			timeThreshold = Math.Max(timeThreshold, 1L);
 			long lossTime = MonotonicClock.v() - timeThreshold;
 			KeyOrderedList.PacketNode node;
-			node = this.SentPackets.C();
+			node = this.SentPackets.First();
 			while (node != null)
 			{
 				KeyOrderedList.PacketNode pO1 = node;
-				SentPacketInfo pV = (SentPacketInfo)pO1.v;
-				node = node.p;
+				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
+				node = node.Next;
 				if (pV.W > this.LargestAcked)
 				{
 					break;
 				}
 				if (!(pV.l > lossTime) || !(this.LargestAcked < pV.W + 3))
 				{
-					this.SentPackets.x(pO1);
+					this.SentPackets.Remove(pO1);
 					this.lostPackets.Add((object)pV);
 					if (!(pV.l > lossTime))
 					{
@@ -209,19 +209,19 @@ namespace CloudStorage
 
 		public bool HasUnackedPackets()
 		{
-			return this.SentPackets.C() != null;
+			return this.SentPackets.First() != null;
 		}
 
 		public ObjectList2 TakePacketsForStream(long l)
 		{
 			ObjectList2 involved = new ObjectList2();
 			KeyOrderedList.PacketNode node;
-			node = this.SentPackets.C();
+			node = this.SentPackets.First();
 			while (node != null)
 			{
 				KeyOrderedList.PacketNode pO1 = node;
-				node = node.p;
-				SentPacketInfo pV = (SentPacketInfo)pO1.v;
+				node = node.Next;
+				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
 				ObjectList2 x1 = pV.v().x();
 				for (int i = 0; i < x1.Count; i++)
 				{
@@ -232,7 +232,7 @@ namespace CloudStorage
 						if (pL1.StreamId == l)
 						{
 							involved.Add((object)pV);
-							this.SentPackets.x(pO1);
+							this.SentPackets.Remove(pO1);
 							break;
 						}
 					}
@@ -263,7 +263,7 @@ namespace CloudStorage
 			string t = c;
 			t = t + ", Acked Packets: [" + this.FormatPacketNumbers(acked) + "]";
 			t = t + ", Loss Packets: [" + this.FormatPacketNumbers(loss) + "]";
-			t = t + ", UnAcked Packets: [" + this.FormatPacketNumbers(this.SentPackets.b()) + "]";
+			t = t + ", UnAcked Packets: [" + this.FormatPacketNumbers(this.SentPackets.GetValues()) + "]";
 			this.sendManager.LogSendManager(t);
 		}
 
@@ -438,7 +438,7 @@ namespace CloudStorage
 				throw new ApiException("BUG: discard APP Packet Number Space");
 			}
 			PacketNumberSpace space = this.spaces[a];
-			ObjectList2 sent = space.SentPackets.b();
+			ObjectList2 sent = space.SentPackets.GetValues();
 			space.SentPackets = new SentPacketLinkedList();
 			space.LastAckElicitingSentTime = 0;
 			space.LossTime2 = 0;

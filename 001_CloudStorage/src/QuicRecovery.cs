@@ -141,10 +141,10 @@ namespace CloudStorage {
 
 	/// <summary>A list of values kept in ascending order of a long key, walked node by node.</summary>
 	internal class KeyOrderedList {
-		/// <summary>One entry: v the value, p the next node (null at the end).</summary>
+		/// <summary>One entry: Value the value, Next the next node (null at the end).</summary>
 		internal sealed class PacketNode {
-			internal object v;
-			internal PacketNode p;
+			internal object Value;
+			internal PacketNode Next;
 			internal PacketNode previous;
 			internal long key;
 		}
@@ -153,38 +153,38 @@ namespace CloudStorage {
 		private PacketNode tail;
 
 		/// <summary>Inserts a value at its key's place (after any equal keys).</summary>
-		public void C(long key, object value) {
+		public void Insert(long key, object value) {
 			PacketNode node = new PacketNode();
 			node.key = key;
-			node.v = value;
+			node.Value = value;
 			PacketNode after = tail;
 			while (after != null && after.key > key) after = after.previous;
 			node.previous = after;
-			node.p = after == null ? head : after.p;
-			if (node.p != null) node.p.previous = node; else tail = node;
-			if (after != null) after.p = node; else head = node;
+			node.Next = after == null ? head : after.Next;
+			if (node.Next != null) node.Next.previous = node; else tail = node;
+			if (after != null) after.Next = node; else head = node;
 		}
 
 		/// <summary>The first node, or null when empty.</summary>
-		public PacketNode C() { return head; }
+		public PacketNode First() { return head; }
 
 		/// <summary>Removes one node.</summary>
-		public void x(PacketNode node) { p(node, node); }
+		public void Remove(PacketNode node) { RemoveRange(node, node); }
 
 		/// <summary>Removes the nodes from first to last (inclusive; last follows first).</summary>
-		public void p(PacketNode first, PacketNode last) {
+		public void RemoveRange(PacketNode first, PacketNode last) {
 			PacketNode before = first.previous;
-			PacketNode after = last.p;
-			if (before != null) before.p = after; else head = after;
+			PacketNode after = last.Next;
+			if (before != null) before.Next = after; else head = after;
 			if (after != null) after.previous = before; else tail = before;
 			first.previous = null;
-			last.p = null;
+			last.Next = null;
 		}
 
 		/// <summary>The values, in key order.</summary>
-		public ObjectList2 b() {
+		public ObjectList2 GetValues() {
 			ObjectList2 values = new ObjectList2();
-			for (PacketNode node = head; node != null; node = node.p) values.Add(node.v);
+			for (PacketNode node = head; node != null; node = node.Next) values.Add(node.Value);
 			return values;
 		}
 	}

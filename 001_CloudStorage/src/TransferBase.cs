@@ -392,13 +392,13 @@ namespace CloudStorage {
       try {
         if (CachedHash == null || !algorithm.Equals(CachedHashName)) {
           if (CharsetHolder.awi) {
-            CachedHash = TransferCrypto.p(algorithm, 2);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 2);
           }
           else if (this.UsePlatformHash) {
-            CachedHash = TransferCrypto.p(algorithm, 3);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 3);
           }
           else {
-            CachedHash = TransferCrypto.p(algorithm, 1);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 1);
           }
           CachedHashName = algorithm;
         }
@@ -468,31 +468,31 @@ namespace CloudStorage {
       try {
         switch (algorithm) {
           case 0:
-            return TransferCrypto.T("aes");
+            return TransferCrypto.CreateCipher("aes");
           case 3:
-            return TransferCrypto.T("des");
+            return TransferCrypto.CreateCipher("des");
           case 4:
-            return TransferCrypto.T("idea");
+            return TransferCrypto.CreateCipher("idea");
           case 5:
-            return TransferCrypto.T("rc2");
+            return TransferCrypto.CreateCipher("rc2");
           case 6:
-            return TransferCrypto.T("rc4");
+            return TransferCrypto.CreateCipher("rc4");
           case 11:
-            return TransferCrypto.T("chacha20");
+            return TransferCrypto.CreateCipher("chacha20");
           case 8:
-            return TransferCrypto.T("3des");
+            return TransferCrypto.CreateCipher("3des");
           case 1:
-            return TransferCrypto.T("blowfish");
+            return TransferCrypto.CreateCipher("blowfish");
           case 9:
-            return TransferCrypto.T("twofish");
+            return TransferCrypto.CreateCipher("twofish");
           case 2:
-            return TransferCrypto.T("cast5");
+            return TransferCrypto.CreateCipher("cast5");
           case 7:
-            return TransferCrypto.T("xxtea");
+            return TransferCrypto.CreateCipher("xxtea");
           case 10:
-            return TransferCrypto.T("Rijndael");
+            return TransferCrypto.CreateCipher("Rijndael");
           case 12:
-            return TransferCrypto.T("salsa20");
+            return TransferCrypto.CreateCipher("salsa20");
           default:
             throw new ApiException(601, "Unsupported algorithm");
         }
@@ -523,8 +523,8 @@ namespace CloudStorage {
 
       // Initialize encryption mechanism.
       System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-      TransferCrypto.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-      TransferCrypto.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+      TransferCrypto.SetMode(cryptor, System.Security.Cryptography.CipherMode.CBC);
+      TransferCrypto.SetPadding(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
 
       closeInput = true;
       closeOutput = true;
@@ -584,8 +584,8 @@ namespace CloudStorage {
       TextBuffer2 iv = new TextBuffer2();
       DeriveKeyAndIv(key, iv);
       try {
-        TransferCrypto.M(cryptor, iv.GetText());
-        TransferCrypto.H(cryptor, key.GetText());
+        TransferCrypto.SetIV(cryptor, iv.GetText());
+        TransferCrypto.SetKey(cryptor, key.GetText());
       }
       catch (CryptographicException) {
         throw new ApiException(2801, "Error when generating Key and IV.");
@@ -615,7 +615,7 @@ namespace CloudStorage {
               int numOutBytes = 0;
               transformedBuffer.l();
 
-              int blockSizeBytes = TransferCrypto.H(cryptor) / 8;
+              int blockSizeBytes = TransferCrypto.GetBlockSize(cryptor) / 8;
               chunkMode = encrypt ? 2 : 3;
               pendingBuffer.J(fileBytes, bytesRead);
               if (streamCipher) {
@@ -699,8 +699,8 @@ namespace CloudStorage {
       }
       try {
         System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-        TransferCrypto.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-        TransferCrypto.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+        TransferCrypto.SetMode(cryptor, System.Security.Cryptography.CipherMode.CBC);
+        TransferCrypto.SetPadding(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
         return cryptor.CreateDecryptor(TextFormat.RawBytes(key.GetText()), TextFormat.RawBytes(iv.GetText()));
       }
       catch (System.Exception ex) {
@@ -719,8 +719,8 @@ namespace CloudStorage {
         }
         try {
           System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-          int keyLength = TransferCrypto.v(cryptor) / 8;
-          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, TransferCrypto.H(cryptor));
+          int keyLength = TransferCrypto.GetKeySize(cryptor) / 8;
+          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, TransferCrypto.GetBlockSize(cryptor));
           byte[] keyBytes = new byte[keyLength];
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
@@ -729,8 +729,8 @@ namespace CloudStorage {
             derivation.J(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
-            byte[] salt = TransferCrypto.T("sha256", EncryptionPasswordBuffer.GetText());
-            byte[] derived = TransferCrypto.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
+            byte[] salt = TransferCrypto.ComputeHash("sha256", EncryptionPasswordBuffer.GetText());
+            byte[] derived = TransferCrypto.DeriveKey(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
             Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
             Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
           }

@@ -127,7 +127,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True while a step is left.</summary>
-		public bool q() { return next < steps.Length; }
+		public bool HasNext() { return next < steps.Length; }
 
 		public string Next() { return steps[next++]; }
 	}
@@ -139,18 +139,18 @@ namespace CloudStorage {
 		public RegexPattern(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
 
 		/// <summary>The first match in text.</summary>
-		public RegexMatch C(string text) { return new RegexMatch(regex.Match(text ?? "")); }
+		public RegexMatch Match(string text) { return new RegexMatch(regex.Match(text ?? "")); }
 	}
 
-	/// <summary>A match of a RegexPattern: M() found, o(n) group text, S() moves to the next match.</summary>
+	/// <summary>A match of a RegexPattern: Success() found, Group(n) group text, NextMatch() moves to the next match.</summary>
 	internal sealed class RegexMatch {
 		private Match match;
 
 		public RegexMatch(Match match) { this.match = match; }
 
-		public bool M() { return match.Success; }
-		public string o(int group) { return match.Groups[group].Value; }
-		public bool S() {
+		public bool Success() { return match.Success; }
+		public string Group(int group) { return match.Groups[group].Value; }
+		public bool NextMatch() {
 			match = match.NextMatch();
 			return match.Success;
 		}
@@ -228,7 +228,7 @@ namespace CloudStorage {
 		public XmlNode e(PathSteps steps, bool absolute) {
 			XmlNode node = this;
 			bool first = absolute;
-			while (steps.q() && node != null) {
+			while (steps.HasNext() && node != null) {
 				string step = steps.Next();
 				if (step.Equals(".")) { first = false; continue; }
 				if (step.Equals("..")) { node = node.parent; first = false; continue; }

@@ -895,7 +895,7 @@ namespace CloudStorage {
           node = Current;
         }
         PathSteps steps = new PathSteps(xpath, "/");
-        if (steps.q() && node != null) {
+        if (steps.HasNext() && node != null) {
           node = node.e(steps, absolute);
         }
         cachedXPathNode = node;
@@ -1320,11 +1320,11 @@ namespace CloudStorage {
         // AttributePattern yields name=value pairs from the instruction body. Group 1 is the name,
         // group 3 is the value, and the back-reference closes the value with the same quote that
         // opened it.
-        RegexMatch match = AttributePattern.C(rest);
-        if (match.M()) {
+        RegexMatch match = AttributePattern.Match(rest);
+        if (match.Success()) {
           do {
-            string name = match.o(1);
-            string value = match.o(3);
+            string name = match.Group(1);
+            string value = match.Group(3);
             // Records the declared encoding so that the stream and file readers set up after
             // DetectEncodingAsync decode the rest of the input with it.
             if (StringUtil2.EqualsIgnoreCase(name, "encoding")) {
@@ -1336,7 +1336,7 @@ namespace CloudStorage {
             else {
               Attributes.Add(new XmlAttribute(name, "", "", value));
             }
-          } while (match.S());
+          } while (match.NextMatch());
         }
       }
       OnProcessingInstruction(text);
