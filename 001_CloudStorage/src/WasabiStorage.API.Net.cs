@@ -21,8 +21,8 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
   // default state
   private void Reset() {
     j = true;
-    bucketCompliance.U();
-    objectCompliance.C();
+    bucketCompliance.Clear();
+    objectCompliance.Clear();
   }
 
   protected internal override WasabiBucketEntry Gf() {
@@ -124,41 +124,41 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
     // parse xml and set state variable
     if (await b("/BucketComplianceConfiguration")) {
       // this is a bucket data object (bucket compliance)
-      bucketCompliance.U();
+      bucketCompliance.Clear();
 
       if (await T("/BucketComplianceConfiguration/Status"))
-        bucketCompliance.a(I());
+        bucketCompliance.SetStatus(I());
 
       if (await T("/BucketComplianceConfiguration/LockTime"))
-        bucketCompliance.r(I());
+        bucketCompliance.SetLockTime(I());
 
       if (await T("/BucketComplianceConfiguration/IsLocked"))
-        bucketCompliance.b(I());
+        bucketCompliance.SetIsLocked(I());
 
       if (await T("/BucketComplianceConfiguration/RetentionDays"))
-        bucketCompliance.l(g());
+        bucketCompliance.SetRetentionDays(g());
 
       if (await T("/BucketComplianceConfiguration/ConditionalHold"))
-        bucketCompliance.W(I());
+        bucketCompliance.SetConditionalHold(I());
 
       if (await T("/BucketComplianceConfiguration/DeleteAfterRetention"))
-        bucketCompliance.U(I());
+        bucketCompliance.SetDeleteAfterRetention(I());
     }
     else if (await b("/ObjectComplianceConfiguration")) {
       // this is an object data object (object compliance)
-      objectCompliance.C();
+      objectCompliance.Clear();
 
       if (await T("/ObjectComplianceConfiguration/RetentionTime"))
-        objectCompliance.C(I());
+        objectCompliance.SetRetentionTime(I());
 
       if (await T("/ObjectComplianceConfiguration/ConditionalHold"))
-        objectCompliance.p(I());
+        objectCompliance.SetConditionalHold(I());
 
       if (await T("/ObjectComplianceConfiguration/LegalHold"))
-        objectCompliance.U(I());
+        objectCompliance.SetLegalHold(I());
 
       if (await T("/ObjectComplianceConfiguration/SHA256"))
-        objectCompliance.b(I());
+        objectCompliance.SetSha256(I());
     }
   }
 
@@ -192,41 +192,41 @@ internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, Was
     AddHeader("compliance", "");
 
     // generate xml from state
-    xml.K(false);
+    xml.Start(false);
 
     // A zero result from W selects bucket compliance; any other value writes object compliance.
     if (GetLength(path) == 0) {
       // this is a bucket data object (bucket compliance)
-      xml.r("BucketComplianceConfiguration");
-      xml.b("Status", this.bucketCompliance.b());
+      xml.Open("BucketComplianceConfiguration");
+      xml.TextElement("Status", this.bucketCompliance.GetStatus());
 
       // When the status written is disabled, the lock, retention and hold fields are left out of
       // the document.
-      if (!xml.eJ("disabled")) {
-        xml.b("LockTime", this.bucketCompliance.T());
+      if (!xml.LastValueIs("disabled")) {
+        xml.TextElement("LockTime", this.bucketCompliance.GetLockTime());
 
         // A negative retention value means unset, so RetentionDays is omitted rather than sent as
         // a negative number.
-        if (this.bucketCompliance.r() > -1)
-          xml.T("RetentionDays", this.bucketCompliance.r());
+        if (this.bucketCompliance.GetRetentionDays() > -1)
+          xml.NumberElement("RetentionDays", this.bucketCompliance.GetRetentionDays());
 
-        xml.b("ConditionalHold", this.bucketCompliance.v());
-        xml.b("DeleteAfterRetention", this.bucketCompliance.I());
+        xml.TextElement("ConditionalHold", this.bucketCompliance.GetConditionalHold());
+        xml.TextElement("DeleteAfterRetention", this.bucketCompliance.GetDeleteAfterRetention());
       }
 
-      xml.D("BucketComplianceConfiguration");
+      xml.Close("BucketComplianceConfiguration");
     }
     else {
       // this is an object data object (object compliance)
-      xml.r("ObjectComplianceConfiguration");
+      xml.Open("ObjectComplianceConfiguration");
       // The SHA256 value read back from the service is never written here.
-      xml.b("RetentionTime", this.objectCompliance.e());
-      xml.b("ConditionalHold", objectCompliance.b());
-      xml.b("LegalHold", objectCompliance.o());
-      xml.D("ObjectComplianceConfiguration");
+      xml.TextElement("RetentionTime", this.objectCompliance.GetRetentionTime());
+      xml.TextElement("ConditionalHold", objectCompliance.GetConditionalHold());
+      xml.TextElement("LegalHold", objectCompliance.GetLegalHold());
+      xml.Close("ObjectComplianceConfiguration");
     }
 
-    await SendCommandAsync(url.GetText(), 5, xml.K()); // request
+    await SendCommandAsync(url.GetText(), 5, xml.GetText()); // request
   }
 
   private async Task RenameAsync(string path, string destination, bool prefix) {

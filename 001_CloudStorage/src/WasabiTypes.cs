@@ -168,27 +168,27 @@ namespace CloudStorage {
 		private int retentionDays = -1;
 
 		/// <summary>Clears every setting (retention days unset: -1).</summary>
-		public void U() {
+		public void Clear() {
 			status = lockTime = isLocked = conditionalHold = deleteAfterRetention = "";
 			retentionDays = -1;
 		}
 		/// <summary>Status ("enabled"/"disabled").</summary>
-		public void a(string value) { status = value ?? ""; }
-		public string b() { return status; }
+		public void SetStatus(string value) { status = value ?? ""; }
+		public string GetStatus() { return status; }
 		/// <summary>LockTime ("off" or a date).</summary>
-		public void r(string value) { lockTime = value ?? ""; }
-		public string T() { return lockTime; }
+		public void SetLockTime(string value) { lockTime = value ?? ""; }
+		public string GetLockTime() { return lockTime; }
 		/// <summary>IsLocked, as read.</summary>
-		public void b(string value) { isLocked = value ?? ""; }
+		public void SetIsLocked(string value) { isLocked = value ?? ""; }
 		/// <summary>RetentionDays (-1: unset).</summary>
-		public void l(int value) { retentionDays = value; }
-		public int r() { return retentionDays; }
+		public void SetRetentionDays(int value) { retentionDays = value; }
+		public int GetRetentionDays() { return retentionDays; }
 		/// <summary>ConditionalHold.</summary>
-		public void W(string value) { conditionalHold = value ?? ""; }
-		public string v() { return conditionalHold; }
+		public void SetConditionalHold(string value) { conditionalHold = value ?? ""; }
+		public string GetConditionalHold() { return conditionalHold; }
 		/// <summary>DeleteAfterRetention.</summary>
-		public void U(string value) { deleteAfterRetention = value ?? ""; }
-		public string I() { return deleteAfterRetention; }
+		public void SetDeleteAfterRetention(string value) { deleteAfterRetention = value ?? ""; }
+		public string GetDeleteAfterRetention() { return deleteAfterRetention; }
 	}
 
 	/// <summary>An object's compliance settings (ObjectComplianceConfiguration).</summary>
@@ -196,18 +196,18 @@ namespace CloudStorage {
 		private string retentionTime = "", conditionalHold = "", legalHold = "", sha256 = "";
 
 		/// <summary>Clears every setting.</summary>
-		public void C() { retentionTime = conditionalHold = legalHold = sha256 = ""; }
+		public void Clear() { retentionTime = conditionalHold = legalHold = sha256 = ""; }
 		/// <summary>RetentionTime.</summary>
-		public void C(string value) { retentionTime = value ?? ""; }
-		public string e() { return retentionTime; }
+		public void SetRetentionTime(string value) { retentionTime = value ?? ""; }
+		public string GetRetentionTime() { return retentionTime; }
 		/// <summary>ConditionalHold.</summary>
-		public void p(string value) { conditionalHold = value ?? ""; }
-		public string b() { return conditionalHold; }
+		public void SetConditionalHold(string value) { conditionalHold = value ?? ""; }
+		public string GetConditionalHold() { return conditionalHold; }
 		/// <summary>LegalHold.</summary>
-		public void U(string value) { legalHold = value ?? ""; }
-		public string o() { return legalHold; }
+		public void SetLegalHold(string value) { legalHold = value ?? ""; }
+		public string GetLegalHold() { return legalHold; }
 		/// <summary>SHA256, as read.</summary>
-		public void b(string value) { sha256 = value ?? ""; }
+		public void SetSha256(string value) { sha256 = value ?? ""; }
 	}
 
 	/// <summary>Writes a small XML document: elements opened, text elements, elements closed.</summary>
@@ -216,25 +216,25 @@ namespace CloudStorage {
 		private string lastValue = "";
 
 		/// <summary>Starts a document, with the XML declaration or without.</summary>
-		public void K(bool declaration) {
+		public void Start(bool declaration) {
 			text.Length = 0;
 			lastValue = "";
 			if (declaration) text.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
 		}
 		/// <summary>Opens an element.</summary>
-		public void r(string name) { text.Append('<').Append(name).Append('>'); }
+		public void Open(string name) { text.Append('<').Append(name).Append('>'); }
 		/// <summary>Closes an element.</summary>
-		public void D(string name) { text.Append("</").Append(name).Append('>'); }
+		public void Close(string name) { text.Append("</").Append(name).Append('>'); }
 		/// <summary>An element with text.</summary>
-		public void b(string name, string value) {
+		public void TextElement(string name, string value) {
 			lastValue = value ?? "";
 			text.Append('<').Append(name).Append('>').Append(System.Security.SecurityElement.Escape(lastValue)).Append("</").Append(name).Append('>');
 		}
 		/// <summary>An element with a number.</summary>
-		public void T(string name, int value) { b(name, value.ToString(CultureInfo.InvariantCulture)); }
+		public void NumberElement(string name, int value) { TextElement(name, value.ToString(CultureInfo.InvariantCulture)); }
 		/// <summary>The last value written is this one (case ignored).</summary>
-		public bool eJ(string value) { return string.Equals(lastValue, value, StringComparison.OrdinalIgnoreCase); }
+		public bool LastValueIs(string value) { return string.Equals(lastValue, value, StringComparison.OrdinalIgnoreCase); }
 		/// <summary>The document.</summary>
-		public string K() { return text.ToString(); }
+		public string GetText() { return text.ToString(); }
 	}
 }
