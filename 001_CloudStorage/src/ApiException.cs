@@ -15,9 +15,7 @@ namespace CloudStorage {
 		public ApiException(Exception cause, string message) : base(message, cause) { code = ErrorCode(cause); }
 
 		public int GetCode() { return code; }
-		public int U() { return code; }
 		public string GetMessage() { return Message; }
-		public string Y() { return Message; }
 
 		/// <summary>The code of an error: an ApiException's own, a socket's error number, else -1.</summary>
 		public static int ErrorCode(Exception ex) {
@@ -28,12 +26,10 @@ namespace CloudStorage {
 			return -1;
 		}
 		public static int GetErrorCode(Exception ex) { return ErrorCode(ex); }
-		public static int n(Exception ex) { return ErrorCode(ex); }
 
 		public static string ErrorMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 		public static string GetErrorMessage(Exception ex) { return ErrorMessage(ex); }
 		public static string GetMessage(Exception ex) { return ErrorMessage(ex); }
-		public static string b(Exception ex) { return ErrorMessage(ex); }
 	}
 
 	/// <summary>The sync family's error: a numeric code and a message.</summary>

@@ -23,7 +23,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
           // Each entry of headers2 is also passed to jR before the address is built.
           for (int headerIndex = 0; headerIndex < headers2.Count; headerIndex++) {
               global::CloudStorage.QueryParam header = (global::CloudStorage.QueryParam)headers2[headerIndex];
-              jR(header.x(), header.I());
+              jR(header.GetName(), header.GetValue());
           }
 
           queryStart = buffer.IndexOf('?');
@@ -37,8 +37,8 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               global::CloudStorage.TextBuffer2 name = new global::CloudStorage.TextBuffer2();
               global::CloudStorage.TextBuffer2 value = new global::CloudStorage.TextBuffer2();
 
-              for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                  name.Set(pairs.U(pairIndex));
+              for (int pairIndex = 0; pairIndex < pairs.Count(); pairIndex++) {
+                  name.Set(pairs.Get(pairIndex));
                   int separator = name.IndexOf('=');
                   // A pair without '=' gets an empty value, and a pair whose value follows a
                   // leading '=' (an empty name) is dropped rather than added with no name.
@@ -63,9 +63,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               // The first parameter opens the query with '?', and every later one is joined with
               // '&'.
               buffer.Append(paramIndex > 0 ? '&' : '?');
-              buffer.AppendUrlEncoded(param.x());
+              buffer.AppendUrlEncoded(param.GetName());
               buffer.Append('=');
-              buffer.AppendUrlEncoded(param.I());
+              buffer.AppendUrlEncoded(param.GetValue());
           }
     }
 
@@ -90,19 +90,19 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         int colon = line.IndexOf(':');
         if (colon >= 0) {
           header = new global::CloudStorage.Header();
-          header.C(line.GetText(), colon);
+          header.SetFromLine(line.GetText(), colon);
 
           line.RemoveStart(colon + 1);
           line.Trim();
 
-          header.e(line.GetText());
+          header.SetValue(line.GetText());
           ico.Add(header);
         }
         else if (header != null) {
           line.Trim();
 
-          header.l(" ");
-          header.l(line.GetText());
+          header.AppendValue(" ");
+          header.AppendValue(line.GetText());
         }
       }
     }
@@ -115,9 +115,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
           for (int headerIndex = 0; headerIndex < ico.Count; headerIndex++) {
               header = (global::CloudStorage.QueryParam)ico[headerIndex];
               // Each entry is written as "name: value" and ended with CRLF.
-              text.Append(header.x());
+              text.Append(header.GetName());
               text.Append(": ");
-              text.Append(header.I());
+              text.Append(header.GetValue());
               text.Append("\r\n");
           }
 

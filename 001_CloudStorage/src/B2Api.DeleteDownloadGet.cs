@@ -47,12 +47,12 @@ namespace CloudStorage
                 W("b2_delete_file_version", request);
                 // Walks the version list from last to first; every listed version of the name is
                 // deleted, one request per version.
-                for(int index = fileVersions.U() - 1; index >= 0; index--)
+                for(int index = fileVersions.Count() - 1; index >= 0; index--)
                 {
                     // The same request buffer is reused across iterations, so both fields are
                     // written again before each send.
                     jR("fileName", FileName);
-                    jR("fileId", fileVersions.U(index));
+                    jR("fileId", fileVersions.Get(index));
                     await T(request.GetText(), 1, "");
                 }
             }

@@ -1293,7 +1293,7 @@ namespace CloudStorage {
 					}
 					for (int index = 1; index <= count; index++) {
 						string item = path + "/[" + index + "]";
-						if (c.Text(item + "/fileName") == BucketId) FileIds.b(c.Text(item + "/fileId"));
+						if (c.Text(item + "/fileName") == BucketId) FileIds.Add(c.Text(item + "/fileId"));
 					}
 					more = c.Text("/json/nextFileName") == BucketId && c.Text("/json/nextFileId").Length > 0;
 					if (more) nextId.Set(c.Text("/json/nextFileId"));
@@ -1858,7 +1858,7 @@ namespace CloudStorage {
 						await c.WriteBytesAsync(Options, sha1Hex);
 						return;
 					} catch (ApiException error) {
-						if (error.U() != 702 || attempt >= 3) throw;
+						if (error.GetCode() != 702 || attempt >= 3) throw;
 					}
 					await c.BuildRequestAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
 				}

@@ -118,9 +118,9 @@ namespace CloudStorage {
 
 		/// <summary>A JSON array property of strings (type 2: left out when the list is empty).</summary>
 		private Task H(string name, StringList2 values, int type) {
-			if (type == 2 && values.U() == 0) return Task.FromResult(0);
+			if (type == 2 && values.Count() == 0) return Task.FromResult(0);
 			RequestJson.StartArray(name);
-			for (int index = 0; index < values.U(); index++) RequestJson.String(null, values.U(index));
+			for (int index = 0; index < values.Count(); index++) RequestJson.String(null, values.Get(index));
 			RequestJson.EndArray();
 			return Task.FromResult(0);
 		}
@@ -177,7 +177,7 @@ namespace CloudStorage {
 				StringList2 capabilities = new StringList2();
 				if (ResponseJson.cU(item + "/capabilities")) {
 					SelectPath(item + "/capabilities");
-					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.b(GetResponseText()); }
+					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
 				}
 				TextBuffer2 joined = new TextBuffer2();
 				WriteJoinedValues(capabilities, ",", joined);

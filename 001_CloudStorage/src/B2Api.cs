@@ -281,16 +281,16 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetResumableUploadState(String value) {
 		StringList2 parts = new StringList2();
 		ParseValues(value, "<#[|]#>", parts);
-		if (parts.U() != 2 && !(parts.U() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
-		resumableUploadId.Set(parts.U(0));
-		resumablePartNumber = parts.l(1);
+		if (parts.Count() != 2 && !(parts.Count() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
+		resumableUploadId.Set(parts.Get(0));
+		resumablePartNumber = parts.GetInt(1);
 		// The part number must be positive; zero or a negative number is rejected. This matches
 		// the getter, which treats a non-positive part number as no saved state.
 		if (!(resumablePartNumber > 0)) throw new ApiException(202, "Invalid ResumableUploadState value.");
 		// Only a four-field value touches the hash and file name.
-		if (parts.U() == 4) {
-			resumableUploadHash.Set(parts.U(2));
-			resumableFileName.Set(parts.U(3));
+		if (parts.Count() == 4) {
+			resumableUploadHash.Set(parts.Get(2));
+			resumableFileName.Set(parts.Get(3));
 		}
 	}
 	public long GetSimpleUploadLimit() {

@@ -65,10 +65,10 @@ namespace CloudStorage{
 			AddHeaderIfValue("delimiter", clt.GetText());
 			AddHeaderIfInt(cmk > 0, "maxresults", (int)(cmk));
 			include = new StringList2();
-			if(cmf){include.b("deleted");}
-			if(cmj){include.b("metadata");}
-			if(cme){include.b("snapshots");}
-			if(cmg){include.b("uncommittedblobs");}
+			if(cmf){include.Add("deleted");}
+			if(cmj){include.Add("metadata");}
+			if(cme){include.Add("snapshots");}
+			if(cmg){include.Add("uncommittedblobs");}
 			// Flags are joined with commas, and an empty list leaves the include parameter out.
 			WriteJoinedValues(include, ",", ExtraBuffer);
 			AddHeaderIfValue("include", ExtraBuffer.GetText());
@@ -76,7 +76,7 @@ namespace CloudStorage{
 			// Same paging rule as for containers, applied to both the blob list and the prefix
 			// list.
 			if(!(AccumulatePages) || clu.Length() == 0){m.Clear();}
-			if(!(cmw) || clu.Length() == 0){cmn.Y();}
+			if(!(cmw) || clu.Length() == 0){cmn.Clear();}
 			await mZ();
 			if(!(await C("/EnumerationResults/NextMarker", clu))){clu.Clear();}
 		}

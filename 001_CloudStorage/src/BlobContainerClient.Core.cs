@@ -257,11 +257,11 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     if (request.Matches("Prefix") && request.IsQuery()) {
       int index = request.GetIndex();
       // Prefix indexes are bounded by prefixes.U(), not by a Count property.
-      if (index < 0 || index >= prefixes.U()) throw new ApiException(605, "Invalid index.");
-      return prefixes.U(index);
+      if (index < 0 || index >= prefixes.Count()) throw new ApiException(605, "Invalid index.");
+      return prefixes.Get(index);
     }
     if (request.Matches("PrefixCount") && request.IsQuery()) {
-      return prefixes.U().ToString();
+      return prefixes.Count().ToString();
     }
     if (request.Matches("PreviousSnapshot")) {
       if (request.IsQuery()) {
@@ -422,8 +422,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       QueryParam param = (QueryParam)rangeHeaders[index];
       // With skipExisting, a name already in AdditionalHeaders keeps its value, so an explicitly
       // added parameter wins over a stored one.
-      if (!(skipExisting && ContainsHeader(AdditionalHeaders, param.x()))) {
-        AddHeader(param.x(), param.I());
+      if (!(skipExisting && ContainsHeader(AdditionalHeaders, param.GetName()))) {
+        AddHeader(param.GetName(), param.GetValue());
       }
     }
   }
@@ -469,8 +469,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
       TextBuffer2 name = new TextBuffer2();
       TextBuffer2 value = new TextBuffer2();
-      for (int index = 0; index < pairs.U(); index++) {
-        name.Set(pairs.U(index));
+      for (int index = 0; index < pairs.Count(); index++) {
+        name.Set(pairs.Get(index));
         int eq = name.IndexOf('=');
         // A pair with no '=' or nothing after it is added with an empty value.
         if (eq < 0 || eq >= name.Length() - 1) {
@@ -491,9 +491,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       QueryParam param = (QueryParam)AdditionalHeaders[index];
       // The first parameter opens the query with '?', and the rest are joined with '&'.
       result.Append(index > 0 ? '&' : '?');
-      result.AppendUrlEncoded(param.x());
+      result.AppendUrlEncoded(param.GetName());
       result.Append('=');
-      result.AppendUrlEncoded(param.I());
+      result.AppendUrlEncoded(param.GetValue());
     }
   }
 
@@ -516,15 +516,15 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
       int colon = line.IndexOf(':');
       if (colon >= 0) {
         header = new Header();
-        header.C(line.GetText(), colon);
+        header.SetFromLine(line.GetText(), colon);
         line.RemoveStart(colon + 1);
         line.Trim();
-        header.e(line.GetText());
+        header.SetValue(line.GetText());
         ico.Add(header);
       } else if (header != null) {
         line.Trim();
-        header.l(" ");
-        header.l(line.GetText());
+        header.AppendValue(" ");
+        header.AppendValue(line.GetText());
       }
     }
   }
@@ -555,9 +555,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     TextBuffer2 text = new TextBuffer2();
     for (int index = 0; index < ico.Count; index++) {
       QueryParam header = (QueryParam)ico[index];
-      text.Append(header.x());
+      text.Append(header.GetName());
       text.Append(": ");
-      text.Append(header.I());
+      text.Append(header.GetValue());
       text.Append("\r\n");
     }
     base.SetOtherHeaders(text.GetText());

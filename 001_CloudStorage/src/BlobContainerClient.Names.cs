@@ -183,7 +183,7 @@ namespace CloudStorage {
         H("/EnumerationResults/Blobs", index);
         if (CompareNames("BlobPrefix", base.q()) == 0) {
           if (await n(item, "/Name")) {
-            cmn.b(I());
+            cmn.Add(I());
             FirePrefixList(I());
           }
           continue;

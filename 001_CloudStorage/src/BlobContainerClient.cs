@@ -80,7 +80,7 @@ namespace CloudStorage {
       resultCount = -1;
       includeDeleted = false;
       maxResults = -1;
-      valueList.Y();
+      valueList.Clear();
       DisableResume = true;
       copyOverwrite = false;
       deleteSnapshots = false;
@@ -330,12 +330,12 @@ namespace CloudStorage {
       if (base.GetLength(value) == 0) return;
       StringList2 items = new StringList2();
       SplitValues(value, blockListSeparator.GetText(), items, false, false, true);
-      if (items.U() == 0) throw new ApiException(202, "Malformed block list string.");
+      if (items.Count() == 0) throw new ApiException(202, "Malformed block list string.");
       // The list is cleared only once the split has produced items, but a bad item later in the
       // loop throws after earlier items were already added.
       blockList.Clear();
-      for (int index = 0; index < items.U(); index++) {
-        string item = items.U(index);
+      for (int index = 0; index < items.Count(); index++) {
+        string item = items.Get(index);
         int listType;
         // The prefix is checked before the length, so an item of just "C:" passes here and fails
         // on the block Id check below.

@@ -75,7 +75,7 @@ namespace CloudStorage {
 			leaseBreakPeriod = -1;
 			listWithMetadata = false;
 			this.maxResults = -1;
-			this.prefixList.I ();
+			this.prefixList.Clear ();
 			rde = true;
 			sendMetadata = false;
 			sendMetadataOnCopy = false;
@@ -429,10 +429,10 @@ namespace CloudStorage {
 				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
 			} else if (setting.Is ("Prefix") && setting.IsGet ()) {
 				int index = setting.getIndex ();
-				if (index < 0 || ! (index < this.prefixList.x ())) throw new ServiceException (605, "Invalid index.");
-				return this.prefixList.H (index);
+				if (index < 0 || ! (index < this.prefixList.GetCount ())) throw new ServiceException (605, "Invalid index.");
+				return this.prefixList.Get (index);
 			} else if (setting.Is ("PrefixCount") && setting.IsGet ()) {
-				return this.prefixList.x ().ToString () ?? "";
+				return this.prefixList.GetCount ().ToString () ?? "";
 			} else if (setting.Is ("PreviousSnapshot")) {
 				if (setting.IsGet ()) return previousSnapshot.GetText ();
 				previousSnapshot.Set (setting.GetValue ());
@@ -943,16 +943,16 @@ namespace CloudStorage {
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
-				include.q ("deleted");
+				include.Add ("deleted");
 			}
 			if (listWithMetadata) {
-				include.q ("metadata");
+				include.Add ("metadata");
 			}
 			if (includeSnapshots) {
-				include.q ("snapshots");
+				include.Add ("snapshots");
 			}
 			if (includeUncommittedBlobs) {
-				include.q ("uncommittedblobs");
+				include.Add ("uncommittedblobs");
 			}
 
 			this.T (include, ",", rdf);
@@ -963,7 +963,7 @@ namespace CloudStorage {
 			}
 			// The prefix list gathers across pages only when StorePrefixList is set and a marker
 			// is present. Otherwise it restarts on every call.
-			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.I ();
+			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.Clear ();
 			ParseBlobList ();
 			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
 				blobMarker.Clear ();
@@ -1350,10 +1350,10 @@ namespace CloudStorage {
 			if (GetLength (blockListString) == 0) return;
 			StringList items = new StringList ();
 			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
-			if (items.x () == 0) throw new ServiceException (202, "Malformed block list string.");
+			if (items.GetCount () == 0) throw new ServiceException (202, "Malformed block list string.");
 			blocks.Clear ();
-			for (int i = 0; i < items.x (); i ++) {
-				string item = items.H (i);
+			for (int i = 0; i < items.GetCount (); i ++) {
+				string item = items.Get (i);
 				int blockListType;
 				if (Y ("C:", item, 2) == 0) blockListType = 0;
 				else if (Y ("U:", item, 2) == 0) blockListType = 1;
@@ -1678,7 +1678,7 @@ namespace CloudStorage {
 				} else if (Compare ("BlobPrefix", a ()) == 0) {
 					e ("/EnumerationResults/Blobs", i, "/Name");
 					if (storePrefixList) {
-						this.prefixList.q (this.S ());
+						this.prefixList.Add (this.S ());
 					}
 
 					FirePrefixList (this.S ());
@@ -2042,8 +2042,8 @@ namespace CloudStorage {
 				result.KeepRange (0, queryStart);
 				TextBuffer name = new TextBuffer ();
 				TextBuffer value = new TextBuffer ();
-				for (int i = 0; i < pairs.x (); i ++) {
-					name.Set (pairs.H (i));
+				for (int i = 0; i < pairs.GetCount (); i ++) {
+					name.Set (pairs.Get (i));
 					int separator = name.IndexOf ('=');
 					if (separator < 0 || ! (separator < name.Length () - 1)) {
 						value.Clear ();

@@ -49,18 +49,18 @@ namespace CloudStorage {
             path = this.NormalizePath(path);
             // The first id cached for a path wins; a repeated path is ignored, so both lists stay
             // the same length and index-aligned.
-            if (this.bucketPaths.v(path) < 0) {
-                this.bucketPaths.b(path);
-                bucketIds.b(id);
+            if (this.bucketPaths.IndexOf(path) < 0) {
+                this.bucketPaths.Add(path);
+                bucketIds.Add(id);
             }
         }
         
         private void RemoveCachedId(string id) {
-            int index = bucketIds.v(id);
+            int index = bucketIds.IndexOf(id);
             if (index > -1) {
                 // Both lists are removed at the same index to keep each path paired with its id.
-                this.bucketPaths.I(index);
-                bucketIds.I(index);
+                this.bucketPaths.RemoveAt(index);
+                bucketIds.RemoveAt(index);
             }
         }
         
@@ -69,9 +69,9 @@ namespace CloudStorage {
             
             //let's find out if we have a cached id for this
             path = this.NormalizePath(path);
-            int index = this.bucketPaths.v(path);
+            int index = this.bucketPaths.IndexOf(path);
             if (index > -1) {
-                result.Set(this.bucketIds.U(index));
+                result.Set(this.bucketIds.Get(index));
                 return true;
             }
             return false;

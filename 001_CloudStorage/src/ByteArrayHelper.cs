@@ -88,6 +88,6 @@ namespace CloudStorage {
 		public static void C(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Array.Copy(src, srcOffset, dst, dstOffset, count); }
 		public static void C(bool[] src, int srcOffset, bool[] dst, int dstOffset, int count) { Array.Copy(src, srcOffset, dst, dstOffset, count); }
 		/// <summary>The current time in milliseconds.</summary>
-		public static long p() { return MonotonicClock.v(); }
+		public static long p() { return MonotonicClock.NowMilliseconds(); }
 	}
 }

@@ -383,7 +383,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				// parses but holds only the public part is rejected afterward.
 				ChainValidator.et(pk, coll.GetValue());
 			} catch (Exception ex) {
-				throw new ApiException(202, "Invalid key: " + ApiException.b(ex));
+				throw new ApiException(202, "Invalid key: " + ApiException.ErrorMessage(ex));
 			}
 
 			if (!pk.dE())
@@ -510,7 +510,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		catch (ApiException ex) {
 			// Error 292 from the encoder means the format is unknown, and it is reported under the
 			// user-facing setting name.
-			if (ex.U() == 292) {
+			if (ex.GetCode() == 292) {
 				string msg = string.Format("CertificateOutputFormat \"{0}\" not supported.", outputFormat);
 				throw new ApiException(202, msg);
 			}
@@ -830,7 +830,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 		}
 		catch (Exception ex) {
-			throw new ApiException(288, "Cannot export certificate: " + ApiException.b(ex));
+			throw new ApiException(288, "Cannot export certificate: " + ApiException.ErrorMessage(ex));
 		}
 	}
 
@@ -860,7 +860,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			keys.b(pk);
 		}
 		catch (Exception ex) {
-			throw new ApiException(202, "Key creation failed: " + ApiException.b(ex));
+			throw new ApiException(202, "Key creation failed: " + ApiException.ErrorMessage(ex));
 		}
 	}
 
@@ -1001,13 +1001,13 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (!StringUtil2.IsNullOrEmpty(result))
 				return result;
 		} catch (Exception ex) {
-			LogInfo("CSR signing via Windows API failed: " + ApiException.b(ex));
+			LogInfo("CSR signing via Windows API failed: " + ApiException.ErrorMessage(ex));
 		}
 
 		try {
 			result = ChainValidator.g(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
 		} catch (Exception ex) {
-			throw new ApiException(202, "CSR signing failed: " + ApiException.b(ex));
+			throw new ApiException(202, "CSR signing failed: " + ApiException.ErrorMessage(ex));
 		}
 		return result;
 	}

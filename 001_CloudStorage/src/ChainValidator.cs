@@ -247,8 +247,8 @@ namespace CloudStorage
                     }
                     catch (ApiException me)
                     {
-                        retval = (uint)me.U();
-                        Errors[0] = me.Y();
+                        retval = (uint)me.GetCode();
+                        Errors[0] = me.GetMessage();
                     }
                 }
 
@@ -257,7 +257,7 @@ namespace CloudStorage
             }
             catch (Exception ex)
             {
-                Messages[0] = "Error verifying certificate chain: " + ApiException.b(ex);
+                Messages[0] = "Error verifying certificate chain: " + ApiException.ErrorMessage(ex);
                 retval = 275u;
             }
 

@@ -130,18 +130,18 @@ namespace CloudStorage {
 		// Events of the connection (on its threads): they change the state and wake the waiting pump.
 		internal void OnTransportConnected(ApiException error) {
 			if (error == null && UseFirewall() && firewallState != 6) {
-				AsyncHelper.J(BeginFirewallAsync(CharsetHolder.Empty, 0, 0, true));
+				AsyncHelper.RunSync(BeginFirewallAsync(CharsetHolder.Empty, 0, 0, true));
 			}
 			else {
 				if (error != null) lastError = error;
-				AsyncHelper.J(OnConnectedAsync(error));
-				NotifyConnectionStatus("Connected", error == null ? 0 : error.U(), error == null ? "OK" : error.Y(), remoteHost + ":" + remotePort);
+				AsyncHelper.RunSync(OnConnectedAsync(error));
+				NotifyConnectionStatus("Connected", error == null ? 0 : error.GetCode(), error == null ? "OK" : error.GetMessage(), remoteHost + ":" + remotePort);
 			}
 			events.Release();
 		}
 
 		internal void OnTransportClosed(ApiException error) {
-			AsyncHelper.J(OnDisconnectedAsync(error ?? (lastError as ApiException)));
+			AsyncHelper.RunSync(OnDisconnectedAsync(error ?? (lastError as ApiException)));
 			lastError = null;
 			events.Release();
 		}
@@ -158,35 +158,35 @@ namespace CloudStorage {
 			if (firewallState == 1 || firewallState == 2 || firewallState == 3 || firewallState == 5 || firewallState == 7) {
 				ProcessRawResponse(data);
 				try {
-					AsyncHelper.J(ReadResponseAsync(data, true));
+					AsyncHelper.RunSync(ReadResponseAsync(data, true));
 				}
 				catch (ApiException ex) {
 					lastError = ex;
-					AsyncHelper.J(connection.ChangeStateAsync(false, false));
+					AsyncHelper.RunSync(connection.ChangeStateAsync(false, false));
 				}
 				return;
 			}
 			if (firewallState == 8) {
 				ProcessRawResponse(data);
 				try {
-					AsyncHelper.J(ReadFirewallResponseAsync(data, connection.GetLineMode()));
+					AsyncHelper.RunSync(ReadFirewallResponseAsync(data, connection.GetLineMode()));
 				}
 				catch (ApiException ex) {
 					lastError = ex;
-					AsyncHelper.J(connection.ChangeStateAsync(false, false));
+					AsyncHelper.RunSync(connection.ChangeStateAsync(false, false));
 				}
 				return;
 			}
 			bytesReceived += data.Length;
 			if (TakeWantedLine(data)) return;
-			AsyncHelper.J(SendBytesAsync(data, connection.GetLineMode()));
+			AsyncHelper.RunSync(SendBytesAsync(data, connection.GetLineMode()));
 		}
 
 		/// <summary>Waits for the next event of the connection; a timeout interrupts and fails.</summary>
 		private async Task ProcessEventsAsync() {
 			int wait = timeout > 0 ? timeout * 1000 : 50;
 			if (timerEnabled && timeout > 0) {
-				long left = timerStart + timeout * 1000L - MonotonicClock.v();
+				long left = timerStart + timeout * 1000L - MonotonicClock.NowMilliseconds();
 				if (left <= 0) {
 					timeoutExpired = true;
 					Interrupt();
@@ -206,7 +206,7 @@ namespace CloudStorage {
 		}
 
 		private void OnDisconnected() {
-			NotifyConnectionStatus("Disconnected", lastError is ApiException ? ((ApiException)lastError).U() : 0, lastError == null ? "OK" : lastError.Message, remoteHost + ":" + remotePort);
+			NotifyConnectionStatus("Disconnected", lastError is ApiException ? ((ApiException)lastError).GetCode() : 0, lastError == null ? "OK" : lastError.Message, remoteHost + ":" + remotePort);
 		}
 
 		internal override async Task CloseAsync() {
@@ -230,7 +230,7 @@ namespace CloudStorage {
 		}
 
 		private void StartTimer() {
-			timerStart = MonotonicClock.v();
+			timerStart = MonotonicClock.NowMilliseconds();
 			timerEnabled = true;
 			timeoutExpired = false;
 		}
@@ -452,8 +452,8 @@ namespace CloudStorage {
 
 			private void Post(Func<Task> step) {
 				SynchronizationContext context = session.asz as SynchronizationContext;
-				if (context == null) AsyncHelper.J(step());
-				else context.Post(state => AsyncHelper.J(step()), null);
+				if (context == null) AsyncHelper.RunSync(step());
+				else context.Post(state => AsyncHelper.RunSync(step()), null);
 			}
 		}
 
@@ -462,7 +462,7 @@ namespace CloudStorage {
 
 		/// <summary>Logs a connection message with its error.</summary>
 		private void T(string message, ApiException error) {
-			FireLog(error == null ? 2 : 1, error == null ? message : message + " " + error.Y(), "Info");
+			FireLog(error == null ? 2 : 1, error == null ? message : message + " " + error.GetMessage(), "Info");
 		}
 	}
 }

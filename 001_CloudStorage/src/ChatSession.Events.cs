@@ -24,7 +24,7 @@ namespace CloudStorage
                 this.bgs.Z(this.U == 2);
 
             if (error != null)
-                await this.NotifyMessageAsync(error.U(), error.Y());
+                await this.NotifyMessageAsync(error.GetCode(), error.GetMessage());
             else
             {
                 // The success message is always sent before any update notice, and the update only
@@ -69,7 +69,7 @@ namespace CloudStorage
             // A disconnect reports through C rather than n, with code 0 and "OK" when there is no
             // error.
             if (error != null)
-                await this.NotifyStatusAsync(error.U(), error.Y());
+                await this.NotifyStatusAsync(error.GetCode(), error.GetMessage());
             else
                 await this.NotifyStatusAsync(0, "OK");
         }

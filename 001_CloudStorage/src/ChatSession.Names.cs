@@ -62,7 +62,7 @@ namespace CloudStorage {
 			if (!lineWanted) return false;
 			receiveBuffer.Add(data);
 			flagValue = false;
-			AsyncHelper.J(connection.SetFlagAsync(false));
+			AsyncHelper.RunSync(connection.SetFlagAsync(false));
 			lineWanted = false;
 			return true;
 		}

@@ -114,9 +114,9 @@ namespace CloudStorage {
 		/// <summary>A string array under name (the pending name when name is empty); type 2: left out when empty.</summary>
 		public async Task WriteArrayAsync(string name, StringList2 values, int type) {
 			if (!string.IsNullOrEmpty(name)) pendingName = name;
-			if (type == 2 && values.U() == 0 && !string.IsNullOrEmpty(name)) { pendingName = null; return; }
+			if (type == 2 && values.Count() == 0 && !string.IsNullOrEmpty(name)) { pendingName = null; return; }
 			await BeginArrayAsync();
-			for (int index = 0; index < values.U(); index++) await WriteItemAsync(values.U(index), 0);
+			for (int index = 0; index < values.Count(); index++) await WriteItemAsync(values.Get(index), 0);
 			await EndArrayAsync();
 		}
 		public string GetText() { return ToJson(); }

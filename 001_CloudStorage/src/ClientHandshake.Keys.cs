@@ -543,7 +543,7 @@ namespace CloudStorage {
                 }
             }
             ByteReader random = new ByteReader();
-            random.WriteUInt32(MonotonicClock.v() / 1000L);
+            random.WriteUInt32(MonotonicClock.NowMilliseconds() / 1000L);
             random.WriteRandom(28);
             if (IsClient) {
                 context.C = random.ToArray();

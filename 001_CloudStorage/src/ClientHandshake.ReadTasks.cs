@@ -164,7 +164,7 @@ namespace CloudStorage {
 					output.Write(plain);
 				} catch (System.Exception exception) {
 					if (this.bvj) {
-						this.Iz(string.Concat("AEAD decrypt failed. (", ApiException.b(exception), ")"));
+						this.Iz(string.Concat("AEAD decrypt failed. (", ApiException.ErrorMessage(exception), ")"));
 					}
 					await this.cM(2, 20);
 					throw new ApiException(286, "AEAD decrypt failed.");

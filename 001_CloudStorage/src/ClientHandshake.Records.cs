@@ -523,7 +523,7 @@ namespace CloudStorage {
 			if (alertListener != null) { alertListener.yf(wrapped); }
 			if (callbacks != null) {
 				CharsetHolder eventSource = callbacks as CharsetHolder;
-				if (eventSource != null) eventSource.FireError(wrapped.U(), cause.Message);
+				if (eventSource != null) eventSource.FireError(wrapped.GetCode(), cause.Message);
 			}
 			if (connectionState != 10) {
 				await RaiseAlertAsync(wrapped);

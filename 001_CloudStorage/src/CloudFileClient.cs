@@ -293,19 +293,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     J(value, "<#[|]#>", stateParts);
     // Other resumable upload states are not yet supported; therefore, 2 or 4 elements are
     // expected here.
-    if (stateParts.x() != 2 && !(stateParts.x() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
-    this.largeFileId.Set(stateParts.H(0));
-    nextPartNumber = stateParts.n(1);
+    if (stateParts.GetCount() != 2 && !(stateParts.GetCount() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
+    this.largeFileId.Set(stateParts.Get(0));
+    nextPartNumber = stateParts.GetInt(1);
     // A part number of zero or less is rejected, because UploadLargeFile treats a stored
     // largeFileId as a resume and continues from nextPartNumber.
     if (!(nextPartNumber > 0)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
 
     // With 2 fields, any part URL and token already held are kept, and UploadLargeFile fetches a
     // new pair if either is missing.
-    if (stateParts.x() == 4)
+    if (stateParts.GetCount() == 4)
     {
-      partUploadUrl.Set(stateParts.H(2));
-      this.partUploadAuthToken.Set(stateParts.H(3));
+      partUploadUrl.Set(stateParts.Get(2));
+      this.partUploadAuthToken.Set(stateParts.Get(3));
     }
   }
 
@@ -714,10 +714,10 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       BuildApiUrl("b2_delete_file_version", url);
       // The version ids are deleted in reverse of the order they were found. An empty id list
       // sends no delete request.
-      for (int i = fileIds.x() - 1; !(i < 0); i--) 
+      for (int i = fileIds.GetCount() - 1; !(i < 0); i--) 
       {
         Jm("fileName", fileName);
-        Jm("fileId", fileIds.H(i));
+        Jm("fileId", fileIds.Get(i));
         SendTextRequest(url.GetText(), 1, "");
       }
     }
@@ -1291,8 +1291,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // file id, as built after the previous page. startFileId is added only when both parts
           // are present.
           J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
-          Jm("startFileName", tokenParts.H(0));
-          e(tokenParts.x() == 2, "startFileId", tokenParts.H(1));
+          Jm("startFileName", tokenParts.Get(0));
+          e(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
         }
         break;
       }
@@ -1379,7 +1379,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         // name matches are kept.
         if (Compare(fileName, base.NodeText()) != 0) continue;
         AppendIndexed("/json/files", i, "/fileId");
-        fileIds.q(base.NodeText());
+        fileIds.Add(base.NodeText());
       }
 
       // If there were more results to be had for this name prefix, begin again with
@@ -1903,9 +1903,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
-      for (int i = 0; i < pairs.x(); i++)
+      for (int i = 0; i < pairs.GetCount(); i++)
       {
-        name.Set(pairs.H(i));
+        name.Set(pairs.Get(i));
         int separator = name.IndexOf('=');
         // A pair with no '=' or with nothing after it gets an empty value. A pair starting with
         // '=' has no name and is dropped. Example: "a=1&b&=x" keeps a=1 and b= and drops =x.

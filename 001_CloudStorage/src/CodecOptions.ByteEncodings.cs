@@ -684,7 +684,7 @@ namespace CloudStorage {
 						} catch (ApiException ex) {
 							// Only protocol errors (code 1) are recovered in lenient mode. The
 							// bytes read so far are written unchanged.
-							if (lenient && ex.U() == 1) {
+							if (lenient && ex.GetCode() == 1) {
 								OutputStream.WriteLowByte(ch);
 								OutputStream.WriteLowByte(next);
 								OutputStream.Write(pair, 0, read);

@@ -675,7 +675,7 @@ namespace CloudStorage {
                 }
                 OutputStream.Write(hash, 0, length);
             } catch (System.Exception ex) {
-                throw new ApiException(19, ApiException.b(ex));
+                throw new ApiException(19, ApiException.ErrorMessage(ex));
             }
         }
 

@@ -99,7 +99,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>IConnection: sends part of data (option 1 protocol text, 2 body data) and waits until it is out.</summary>
-		public void d(byte[] data, int offset, int count, int option) { AsyncHelper.J(WriteChunkAsync(data, offset, count, option)); }
+		public void d(byte[] data, int offset, int count, int option) { AsyncHelper.RunSync(WriteChunkAsync(data, offset, count, option)); }
 
 		/// <summary>IConnection: lets received data in again and hands on what was kept.</summary>
 		public void GG() {
@@ -179,8 +179,8 @@ namespace CloudStorage {
 			if (current == generation) {
 				// What arrived before the close is taken by the session before it hears of the close: while it
 				// holds data in, the close waits (at most the session's timeout).
-				long until = MonotonicClock.v() + Math.Max(1, owner.GetTimeout()) * 1000L;
-				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.QC()) && MonotonicClock.v() < until) await Task.Delay(10);
+				long until = MonotonicClock.NowMilliseconds() + Math.Max(1, owner.GetTimeout()) * 1000L;
+				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.QC()) && MonotonicClock.NowMilliseconds() < until) await Task.Delay(10);
 				lock (receiveLock) {
 					Pump();
 					if (heldCount > 0 && receiving && acceptData && owner.QC() && !limitReached) {

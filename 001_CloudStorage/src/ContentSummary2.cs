@@ -33,13 +33,13 @@ namespace CloudStorage {
 			spaceQuota = -1L;
 			spaceConsumed = 0L;
 			typeIndex = -1;
-			typeNames.I();
+			typeNames.Clear();
 			typeQuotas.U();
 			typeConsumed.U();
 		}
 		internal void AddTypeQuota(long typeQuota, string typeName, long consumed) {
 			typeQuotas.Py(typeQuota);
-			typeNames.q(typeName);
+			typeNames.Add(typeName);
 			typeConsumed.Py(consumed);
 		}
 		#endregion
@@ -62,7 +62,7 @@ namespace CloudStorage {
 		public void SetTypeIndex(int value) {
 			if (value >= -1 && value < GetTypeCount()) typeIndex = value;
 		}
-		public string GetTypeName() { return typeIndex > -1 ? typeNames.H(typeIndex) : ""; }
+		public string GetTypeName() { return typeIndex > -1 ? typeNames.Get(typeIndex) : ""; }
 		public long GetTypeConsumed() { return typeIndex > -1 ? typeConsumed.PA(typeIndex) : 0L; }
 		#endregion
 		#region ICloneable

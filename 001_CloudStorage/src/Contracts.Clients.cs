@@ -27,9 +27,9 @@ namespace CloudStorage {
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				query.Append(query.GetText().IndexOf('?') < 0 ? '?' : '&');
-				query.AppendUrlEncoded(param.x());
+				query.AppendUrlEncoded(param.GetName());
 				query.Append('=');
-				query.AppendUrlEncoded(param.I());
+				query.AppendUrlEncoded(param.GetValue());
 			}
 			return Task.FromResult(0);
 		}
@@ -353,7 +353,7 @@ namespace CloudStorage {
 			long lifetime = client.GetAccessTokenExpiration();
 			if (client.GetAccessToken().Length == 0) return true;
 			if (lifetime <= 0 || obtainedAt == 0) return false;
-			return MonotonicClock.v() >= obtainedAt + lifetime * 900;
+			return MonotonicClock.NowMilliseconds() >= obtainedAt + lifetime * 900;
 		}
 		/// <summary>The token is still valid (ItemSyncClient refreshes when it is not).</summary>
 		public bool I() { return !IsExpired(); }
@@ -379,7 +379,7 @@ namespace CloudStorage {
 				case "oauthauthorizationscope": if (query) return client.GetAuthorizationScope(); client.SetAuthorizationScope(value); return "";
 				case "oauthreturnurl": if (query) return client.GetReturnUrl(); client.SetReturnUrl(value); return "";
 				case "oauthauthorizationcode": if (query) return client.GetAuthorizationCode(); client.SetAuthorizationCode(value); return "";
-				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.v(); return "";
+				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.NowMilliseconds(); return "";
 				case "oauthrefreshtoken": if (query) return client.GetRefreshToken(); client.SetRefreshToken(value); return "";
 				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.GetInt()); return "";
 				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.GetInt()); return "";
@@ -395,7 +395,7 @@ namespace CloudStorage {
 			if (!force && !IsExpired()) return;
 			if (force && client.GetRefreshToken().Length > 0) client.SetAccessToken("");
 			await client.GetAuthorizationAsync();
-			obtainedAt = MonotonicClock.v();
+			obtainedAt = MonotonicClock.NowMilliseconds();
 		}
 		public Task v(bool force) { return RefreshAsync(force); }
 	}

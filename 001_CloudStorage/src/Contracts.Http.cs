@@ -75,7 +75,7 @@ namespace CloudStorage {
 		void ChatSession.IListener.n(int code, string description) { ListenerOf(owner)?.n(code, description); }
 		void ChatSession.IListener.C(int code, string description) { ListenerOf(owner)?.C(code, description); }
 		void ChatSession.IListener.u() { ListenerOf(owner)?.u(); }
-		void ChatSession.IListener.q(byte[] data, bool endOfLine) { AsyncHelper.J(OnDataInAsync(data, endOfLine)); }
+		void ChatSession.IListener.q(byte[] data, bool endOfLine) { AsyncHelper.RunSync(OnDataInAsync(data, endOfLine)); }
 		void ChatSession.IListener.Log(int level, string message, string logType) { FireLog(level, message, logType); }
 		private ChatSession.IListener ListenerOf(object target) { return target == (object)this ? null : target as ChatSession.IListener; }
 		/// <summary>Data in (a line without its terminator in line mode).</summary>

@@ -636,7 +636,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       for (int i = 0; i < customQueryOptions.Count; i++)
       {
           QueryParam option = (QueryParam)customQueryOptions[i];
-          AddHeader(option.x(), option.I());
+          AddHeader(option.GetName(), option.GetValue());
       }
       int queryStart = url.IndexOf('?');
       if (queryStart > -1)
@@ -646,9 +646,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           url.KeepRange(0, queryStart);
           TextBuffer2 name = new TextBuffer2();
           TextBuffer2 value = new TextBuffer2();
-          for (int index = 0; index < pairs.U(); index++)
+          for (int index = 0; index < pairs.Count(); index++)
           {
-              name.Set(pairs.U(index));
+              name.Set(pairs.Get(index));
               int separator = name.IndexOf('=');
               // A pair with no '=' or with '=' as its last character gets an empty value. A pair
               // that starts with '=' and has a value after it is dropped.
@@ -681,9 +681,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       {
           QueryParam param = (QueryParam)AdditionalHeaders[i];
           url.Append(i > 0 ? '&' : '?');
-          url.AppendUrlEncoded(param.x());
+          url.AppendUrlEncoded(param.GetName());
           url.Append('=');
-          url.AppendUrlEncoded(param.I());
+          url.AppendUrlEncoded(param.GetValue());
       }
   }
   

@@ -243,12 +243,12 @@ namespace CloudStorage {
             QueryParam param;
             while (!(index < 0)) {
                 param = (QueryParam)icp[index];
-                if (CompareNames(param.x(), "q") == 0) {
+                if (CompareNames(param.GetName(), "q") == 0) {
                     if (query.Length() > 0) {
                         query.Append(" and ");
                     }
                     query.Append('(');
-                    query.Append(param.I());
+                    query.Append(param.GetValue());
                     query.Append(')');
                     icp.a(index);
                 }
@@ -262,24 +262,24 @@ namespace CloudStorage {
             int extraIndex = 0;
             while (extraIndex < queryParameters.Count) {
                 QueryParam extra = (QueryParam)queryParameters[extraIndex];
-                bool isQuery = CompareNames(extra.x(), "q") == 0;
+                bool isQuery = CompareNames(extra.GetName(), "q") == 0;
                 if (isQuery && !(queryIndex < 0)) {
-                    if (this.GetLength(extra.I()) > 0) {
+                    if (this.GetLength(extra.GetValue()) > 0) {
                         QueryParam existing = (QueryParam)icp[queryIndex];
                         TextBuffer2 combined;
                         combined = new TextBuffer2();
                         combined.Append('(');
-                        combined.Append(existing.I());
+                        combined.Append(existing.GetValue());
                         combined.Append(") and (");
-                        combined.Append(extra.I());
+                        combined.Append(extra.GetValue());
                         combined.Append(')');
-                        existing.e(combined.GetText());
+                        existing.SetValue(combined.GetText());
                     }
                 } else {
                     if (isQuery) {
                         queryIndex = icp.Count;
                     }
-                    SetQueryParameter(extra.x(), extra.I());
+                    SetQueryParameter(extra.GetName(), extra.GetValue());
                 }
                 extraIndex++;
             }
@@ -306,8 +306,8 @@ namespace CloudStorage {
                 pair = new TextBuffer2();
                 TextBuffer2 value;
                 value = new TextBuffer2();
-                for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                    pair.Set(pairs.U(pairIndex));
+                for (int pairIndex = 0; pairIndex < pairs.Count(); pairIndex++) {
+                    pair.Set(pairs.Get(pairIndex));
                     int equals = pair.IndexOf('=');
                     if (equals < 0 || !(equals < pair.Length() - 1)) {
                         value.Clear();
@@ -324,9 +324,9 @@ namespace CloudStorage {
             while (paramIndex < icp.Count) {
                 QueryParam param = (QueryParam)icp[paramIndex];
                 url.Append(paramIndex > 0 ? '&' : '?');
-                url.AppendUrlEncoded(param.x());
+                url.AppendUrlEncoded(param.GetName());
                 url.Append('=');
-                url.AppendUrlEncoded(param.I());
+                url.AppendUrlEncoded(param.GetValue());
                 paramIndex++;
             }
         }

@@ -109,7 +109,7 @@ namespace CloudStorage
 				ObjectList2 files = new ObjectList2();
 				// Files are fetched one request per id, in input order, and are published only
 				// after all succeed, so a failure leaves ecu untouched.
-				for (int folderIndex = 0; folderIndex < folderIdList.U(); folderIndex++)
+				for (int folderIndex = 0; folderIndex < folderIdList.Count(); folderIndex++)
 				{
 					UploadRequest currentFile = new UploadRequest();
 					TextBuffer2 fieldsBuilder = new TextBuffer2();
@@ -121,7 +121,7 @@ namespace CloudStorage
 					{
 						fieldsBuilder.Set(edt.GetText());
 					}
-					await FetchFileMetadata(folderIdList.U(folderIndex), fieldsBuilder.GetText(), currentFile);
+					await FetchFileMetadata(folderIdList.Get(folderIndex), fieldsBuilder.GetText(), currentFile);
 					files.Add(currentFile);
 				}
 
@@ -219,17 +219,17 @@ namespace CloudStorage
 			Q = new StringList2();
 			AddFieldsQuery(folderIds, ",", Q);
 			// An empty or separator-only id list is rejected before any request is built.
-			if (Q.U() == 0) throw new ApiException(604, "Must supply at least one folder Id when calling this method.");
+			if (Q.Count() == 0) throw new ApiException(604, "Must supply at least one folder Id when calling this method.");
 			A = new TextBuffer2();
 			// Two ids give: 'a' in parents or 'b' in parents.
-			for (G = 0; G < Q.U(); G++)
+			for (G = 0; G < Q.Count(); G++)
 			{
 				if (G > 0)
 				{
 					A.Append(" or ");
 				}
 				A.Append('\'');
-				A.Append(Q.U(G));
+				A.Append(Q.Get(G));
 				A.Append("' in parents");
 			}
 			U(icp, "q", A.GetText(), true);

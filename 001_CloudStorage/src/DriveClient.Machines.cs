@@ -1332,7 +1332,7 @@ namespace CloudStorage {
 					StringList2 parents = new StringList2();
 					c.AddFieldsQuery(FileName, ",", parents);
 					c.RequestJson.StartArray("parents");
-					for (int index = 0; index < parents.U(); index++) c.RequestJson.String(null, parents.U(index));
+					for (int index = 0; index < parents.Count(); index++) c.RequestJson.String(null, parents.Get(index));
 					c.RequestJson.EndArray();
 				}
 				c.RequestJson.EndObject();

@@ -58,7 +58,7 @@ namespace CloudStorage {
 		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
 		      for (int m = 1; !(m > parentCount); m++) {
 		        X(parentsPath.GetText(), m);
-		        parents.b(GetResponseText());
+		        parents.Add(GetResponseText());
 		      }
 		      I(parents, ",", parentsPath);
 		      record.SetNote(parentsPath.GetText());

@@ -894,7 +894,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     while (count > 0) {
       for (int i = 1; i <= count; i++) {
         AppendIndexed("/json/value", i, "/id");
-        ids.q(base.NodeText());
+        ids.Add(base.NodeText());
       }
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
@@ -921,7 +921,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         AppendIndexed("/json/value", i, "/@odata.type");
         if (Compare("#microsoft.graph.group", base.NodeText()) == 0) {
           AppendIndexed("/json/value", i, "/id");
-          ids.q(base.NodeText());
+          ids.Add(base.NodeText());
         }
       }
 
@@ -1368,8 +1368,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
       int index = 0;
-      while (index < pairs.x()) {
-        name.Set(pairs.H(index));
+      while (index < pairs.GetCount()) {
+        name.Set(pairs.Get(index));
         int separator = name.IndexOf('=');
         if (separator >= 0 && separator < name.Length() - 1) {
           if (separator == 0) {

@@ -1474,8 +1474,8 @@ namespace CloudStorage {
         result.KeepRange(0, queryStart);
         var name = new TextBuffer();
         var value = new TextBuffer();
-        for (var part = 0; part < parts.x(); part++) {
-          name.Set(parts.H(part));
+        for (var part = 0; part < parts.GetCount(); part++) {
+          name.Set(parts.Get(part));
           var separator = name.IndexOf('=');
           // A part with no "=" or with an empty value becomes a name with an empty value. A part
           // starting with "=" has no name and is dropped.

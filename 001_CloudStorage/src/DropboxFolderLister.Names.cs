@@ -88,10 +88,10 @@ namespace CloudStorage {
 
 		/// <summary>A JSON array of strings (type 2: left out when empty).</summary>
 		private async Task X(string name, StringList2 values, int type) {
-			if (type == 2 && values.U() == 0) return;
+			if (type == 2 && values.Count() == 0) return;
 			await JsonBody.WriteNameAsync(name);
 			await JsonBody.BeginArrayAsync();
-			for (int index = 0; index < values.U(); index++) await JsonBody.WriteItemAsync(values.U(index), 0);
+			for (int index = 0; index < values.Count(); index++) await JsonBody.WriteItemAsync(values.Get(index), 0);
 			await JsonBody.EndArrayAsync();
 		}
 

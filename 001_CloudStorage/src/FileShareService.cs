@@ -436,7 +436,7 @@ namespace CloudStorage {
 	CheckNotEmpty(accountName.GetText(), "The Account property must be set before calling this method.");
 	CheckNotEmpty(accessKey.GetText(), "The AccessKey property must be set before calling this method.");
 	h = FindHeaderIndex(queryParams, "si");
-	if (h < 0 || GetLength(((QueryParam)queryParams[h]).I()) == 0) {
+	if (h < 0 || GetLength(((QueryParam)queryParams[h]).GetValue()) == 0) {
 		CheckNotEmpty(permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 		CheckNotEmpty(expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 	}
@@ -947,11 +947,11 @@ namespace CloudStorage {
 	i = 0;
 	while (i < queryParams.Count) {
 		entry = (QueryParam)queryParams[i];
-		if (exclude && ContainsHeader(AdditionalHeaders, entry.x())) {
+		if (exclude && ContainsHeader(AdditionalHeaders, entry.GetName())) {
 			i = i + 1;
 			continue;
 		}
-		AddHeader(entry.x(), entry.I());
+		AddHeader(entry.GetName(), entry.GetValue());
 		i = i + 1;
 	}
 }
@@ -976,7 +976,7 @@ namespace CloudStorage {
 	builder.Trim();
 	for (i = 0; i < queryParams.Count; i++) {
 		entry = (QueryParam)queryParams[i];
-		AddHeader(entry.x(), entry.I());
+		AddHeader(entry.GetName(), entry.GetValue());
 	}
 	p = builder.IndexOf('?');
 	if (p > -1) {
@@ -986,8 +986,8 @@ namespace CloudStorage {
 		pair = new TextBuffer2();
 		tempMetaData = new TextBuffer2();
 		i2 = 0;
-		while (i2 < collection.U()) {
-			pair.Set(collection.U(i2));
+		while (i2 < collection.Count()) {
+			pair.Set(collection.Get(i2));
 			i3 = pair.IndexOf('=');
 			// i3 >= length-1 means "=" is the last character, so the value is empty.
 			if (i3 < 0 || i3 >= pair.Length() - 1) {
@@ -1005,9 +1005,9 @@ namespace CloudStorage {
 	for (i3 = 0; (i3) < (AdditionalHeaders.Count); i3++) {
 		entry = (QueryParam)AdditionalHeaders[i3];
 		builder.Append(i3 > 0 ? '&' : '?');
-		builder.AppendUrlEncoded(entry.x());
+		builder.AppendUrlEncoded(entry.GetName());
 		builder.Append('=');
-		builder.AppendUrlEncoded(entry.I());
+		builder.AppendUrlEncoded(entry.GetValue());
 	}
 }
  /// <summary>
@@ -1028,17 +1028,17 @@ namespace CloudStorage {
 		int p = h.IndexOf(':');
 		if (!(p < 0)) {
 			pair = new Header();
-			pair.C(h.GetText(),p);
+			pair.SetFromLine(h.GetText(),p);
 			h.RemoveStart(p+1);
 			h.Trim();
-			pair.e(h.GetText());
+			pair.SetValue(h.GetText());
 			ico.Add(pair);
 		}
 		else
 			if (pair != null) {
 				h.Trim();
-				pair.l(" ");
-				pair.l(h.GetText());
+				pair.AppendValue(" ");
+				pair.AppendValue(h.GetText());
 			}
 	}
 }
@@ -1059,9 +1059,9 @@ namespace CloudStorage {
 	headers = new TextBuffer2();
 	for (i = 0; (i) < (ico.Count); i++) {
 		entry = (QueryParam)ico[i];
-		headers.Append(entry.x());
+		headers.Append(entry.GetName());
 		headers.Append(": ");
-		headers.Append(entry.I());
+		headers.Append(entry.GetValue());
 		headers.Append("\r\n");
 	}
 	base.SetOtherHeaders(headers.GetText());

@@ -602,7 +602,7 @@ namespace CloudStorage
 			archiveSize = 0;
 			// Starting a multipart upload resets the running size and part hashes that later
 			// UploadPart calls fill.
-			partHashes.Y();
+			partHashes.Clear();
 			vaultName.Set(vault);
 			archiveDescription.Set(description);
 			ValidateVaultName(vault);
@@ -646,9 +646,9 @@ namespace CloudStorage
 		private void ComputeArchiveTreeHash(TextBuffer2 result)
 		{
 			TextBuffer2 hashes = new TextBuffer2();
-			for (int index = 0; index < partHashes.U(); index++)
+			for (int index = 0; index < partHashes.Count(); index++)
 			{
-				hashes.Append(partHashes.U(index), partHashes.r(index));
+				hashes.Append(partHashes.Get(index), partHashes.GetItemLength(index));
 			}
 			CombineTreeHashes(hashes, result, true);
 		}
@@ -734,7 +734,7 @@ namespace CloudStorage
 			if (parts.Count == 0)
 				return;
 			archiveSize = 0;
-			partHashes.Y();
+			partHashes.Clear();
 			for (int index = 0; index < parts.Count; index++)
 			{
 				PartInfo part = (PartInfo)parts[index];
@@ -745,7 +745,7 @@ namespace CloudStorage
 				// Part hashes arrive as hex and are turned back into raw bytes before being
 				// combined.
 				SignatureBuilder.U(hexHash, hash);
-				partHashes.C(hash.GetText(), hash.Length());
+				partHashes.AddItem(hash.GetText(), hash.Length());
 			}
 		}
 		private void CheckSnsTopic()
@@ -1035,7 +1035,7 @@ namespace CloudStorage
 				itemPath.Append(']');
 				itemPath.Append('/');
 				ReadPath(itemPath.GetText(), result);
-				values.b(result.GetText());
+				values.Add(result.GetText());
 			}
 
 			TextBuffer2 joined = new TextBuffer2();
@@ -1262,17 +1262,17 @@ namespace CloudStorage
 				if (colon >= 0)
 				{
 					header = new Header();
-					header.C(value.GetText(), colon);
+					header.SetFromLine(value.GetText(), colon);
 					value.RemoveStart(colon + 1);
 					value.Trim();
-					header.e(value.GetText());
+					header.SetValue(value.GetText());
 					ico.Add(header);
 				}
 				else if (header != null)
 				{
 					value.Trim();
-					header.l(" ");
-					header.l(value.GetText());
+					header.AppendValue(" ");
+					header.AppendValue(value.GetText());
 				}
 			}
 		}
@@ -1309,9 +1309,9 @@ namespace CloudStorage
 			for (int index = 0; index < ico.Count; index++)
 			{
 				header = (QueryParam)ico[index];
-				headers.Append(header.x());
+				headers.Append(header.GetName());
 				headers.Append(": ");
-				headers.Append(header.I());
+				headers.Append(header.GetValue());
 				headers.Append("\r\n");
 			}
 			base.SetOtherHeaders(headers.GetText());
@@ -1383,7 +1383,7 @@ namespace CloudStorage
 				ComputeTreeHash(body, partHash, false);
 				// Each part's raw (not hex) tree hash is kept so the complete call can combine
 				// them into the archive tree hash without rereading data.
-				partHashes.C(partHash.GetText(), partHash.Length());
+				partHashes.AddItem(partHash.GetText(), partHash.Length());
 				SignatureBuilder.I(partHash, hash);
 				AddRequestHeader("x-amz-sha256-tree-hash", hash.GetText());
 				// The partHash buffer is reused for the Content-Range text only after its raw hash
@@ -1420,9 +1420,9 @@ namespace CloudStorage
 				path.KeepRange(0, queryIndex);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
-				for (int index = 0; index < pairs.U(); index++)
+				for (int index = 0; index < pairs.Count(); index++)
 				{
-					name.Set(pairs.U(index));
+					name.Set(pairs.Get(index));
 					int equals = name.IndexOf('=');
 					if (equals > 0 && equals < name.Length() - 1)
 					{
@@ -1518,9 +1518,9 @@ namespace CloudStorage
 			{
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				path.Append(index > 0 ? '&' : '?');
-				path.AppendUrlEncoded(param.x());
+				path.AppendUrlEncoded(param.GetName());
 				path.Append('=');
-				path.AppendUrlEncoded(param.I());
+				path.AppendUrlEncoded(param.GetValue());
 			}
 		}
 		private async System.Threading.Tasks.Task UploadDataAsync(TextBuffer2 body)

@@ -42,7 +42,6 @@ namespace CloudStorage {
 
 	/// <summary>Runs a task to its end from synchronous code.</summary>
 	internal static class AsyncHelper {
-		public static void J(Task task) { task.GetAwaiter().GetResult(); }
 		public static void RunSync(Task task) { task.GetAwaiter().GetResult(); }
 		public static T RunSync<T>(Task<T> task) { return task.GetAwaiter().GetResult(); }
 		public static void p<T>(Task<T> task) { task.GetAwaiter().GetResult(); }
@@ -50,7 +49,7 @@ namespace CloudStorage {
 
 	internal static class MonotonicClock {
 		/// <summary>The current time in milliseconds since 1970 (UTC).</summary>
-		public static long v() { return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(); }
-		public static void g(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Buffer.BlockCopy(src, srcOffset, dst, dstOffset, count); }
+		public static long NowMilliseconds() { return DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(); }
+		public static void BlockCopy(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Buffer.BlockCopy(src, srcOffset, dst, dstOffset, count); }
 	}
 }

@@ -166,7 +166,7 @@ namespace CloudStorage {
         public async Task CheckTimeout() {
             // Zero or a negative value disables the idle check.
             if (timeoutSeconds > 0) {
-	            if (MonotonicClock.v() > timeoutDeadline) {
+	            if (MonotonicClock.NowMilliseconds() > timeoutDeadline) {
                     await piH2Conn.I();
 	            }
             }
@@ -189,19 +189,19 @@ namespace CloudStorage {
         public async Task WriteFrame(byte[] c, int d, bool i) {
             // Each write pushes the idle deadline forward; 30 seconds adds 30000 to the clock
             // reading. The product is an int, so timeoutSeconds must stay below 2147484.
-            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.v() + timeoutSeconds * 1000;
+            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.NowMilliseconds() + timeoutSeconds * 1000;
             if (piH2Conn != null && piH2Conn.Y() != null) {
                 await piH2Conn.H(c, d, i);
             }
         }
 
         public async Task SendAll(byte[] c) {
-            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.v() + timeoutSeconds * 1000;
+            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.NowMilliseconds() + timeoutSeconds * 1000;
             await WriteBytes(c, 0, c.Length, 1);
         }
 
         public async Task WriteBytes(byte[] c, int d, int i, int k) {
-            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.v() + timeoutSeconds * 1000;
+            if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.NowMilliseconds() + timeoutSeconds * 1000;
 			await((ChatSession)piIsoTransport).J(c, d, i, k);
         }
 

@@ -208,7 +208,7 @@ namespace CloudStorage {
 				}
 				catch (ApiException ex) {
 					// -1: the instruction is cut off; the rest comes with the next data.
-					if (ex.U() != -1) throw;
+					if (ex.GetCode() != -1) throw;
 					encoderStream.SetPosition(start);
 					break;
 				}
@@ -238,7 +238,7 @@ namespace CloudStorage {
 				return true;
 			}
 			catch (ApiException ex) {
-				if (ex.U() != -1) throw;
+				if (ex.GetCode() != -1) throw;
 				return false;
 			}
 			finally {
@@ -266,7 +266,7 @@ namespace CloudStorage {
 					ReadInteger(decoderStream, (first & 0x80) != 0 ? 7 : 6);
 				}
 				catch (ApiException ex) {
-					if (ex.U() != -1) throw;
+					if (ex.GetCode() != -1) throw;
 					decoderStream.SetPosition(start);
 					break;
 				}

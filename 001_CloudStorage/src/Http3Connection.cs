@@ -231,7 +231,7 @@ namespace CloudStorage
                 }
                 catch (Exception ex)
                 {
-                    throw new ApiException(ex, 151, "Failed to send body: " + ApiException.b(ex));
+                    throw new ApiException(ex, 151, "Failed to send body: " + ApiException.ErrorMessage(ex));
                 }
             }
             finally
@@ -484,7 +484,7 @@ namespace CloudStorage
             }
             catch (Exception ex)
             {
-                WriteLog(1, "Error: " + ApiException.b(ex), "Info");
+                WriteLog(1, "Error: " + ApiException.ErrorMessage(ex), "Info");
                 sender.D(ex);
             }
         }

@@ -292,7 +292,7 @@ namespace CloudStorage {
 
 		/// <summary>An error of the response phase goes to the Error event.</summary>
 		protected internal void N(ApiException error) {
-			if (error != null) FireError(error.U(), error.Y());
+			if (error != null) FireError(error.GetCode(), error.GetMessage());
 		}
 		private void RecordError(ApiException error) { N(error); }
 		private void OnParseError(ApiException error) { D(error); }
@@ -430,9 +430,9 @@ namespace CloudStorage {
 				ownedTarget = new StreamAdapter(file);
 				return ownedTarget;
 			} catch (IOException error) {
-				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.ErrorMessage(error));
 			} catch (UnauthorizedAccessException error) {
-				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.ErrorMessage(error));
 			}
 		}
 		private IAuthMethod CreateResponseTarget() { return eC(); }
@@ -446,7 +446,7 @@ namespace CloudStorage {
 				await target.WriteAsync(buffer, offset, count);
 				if (extra != null && extra.Length > 0) await target.WriteAsync(extra, 0, extra.Length);
 			} catch (IOException error) {
-				throw new ApiException(error, 151, "Cannot write response data: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot write response data: " + ApiException.ErrorMessage(error));
 			}
 		}
 		private Task ProcessResponseDataAsync(byte[] buffer, int offset, int count, byte[] extra) { return J(buffer, offset, count, extra); }

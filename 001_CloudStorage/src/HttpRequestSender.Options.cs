@@ -67,7 +67,7 @@ namespace CloudStorage
 				if (v.IsQuery())
 				{
 					// The pending iq(false) call is waited on before the value is read.
-					AsyncHelper.J(this.iq(false));
+					AsyncHelper.RunSync(this.iq(false));
 					return this.dy();
 				}
 				this.GB(v.GetValue());
@@ -78,7 +78,7 @@ namespace CloudStorage
 				if (v.IsQuery())
 				{
 					// The same wait as for Authorization is done before this read.
-					AsyncHelper.J(this.iq(false));
+					AsyncHelper.RunSync(this.iq(false));
 					return this.e();
 				}
 				this.q(v.GetValue());

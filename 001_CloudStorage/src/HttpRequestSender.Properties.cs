@@ -223,7 +223,7 @@ namespace CloudStorage
 					// Close errors are swallowed so D(ex) still receives the parse failure.
 					try
 					{
-						AsyncHelper.J(this.CloseConnectionAsync(false));
+						AsyncHelper.RunSync(this.CloseConnectionAsync(false));
 					}
 					catch (ApiException)
 					{
@@ -450,7 +450,7 @@ namespace CloudStorage
 					// Were being redirected, ensure our new URL isn't the same as the old one.
 					if (!this.allowSameUrl && url.Equals(this.proxyUrl))
 					{
-						AsyncHelper.J(this.f(false, false));
+						AsyncHelper.RunSync(this.f(false, false));
 						string message = "Attempting to redirect to identical URL.  Aborting connection.";
 						throw new ApiException(151, message);
 					}
@@ -481,7 +481,7 @@ namespace CloudStorage
 				// See if we need to disconnect because of remote server change.
 				if (!(StringUtil2.EqualsIgnoreCase(this.host, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
 				{
-					AsyncHelper.J(this.f(false, false));
+					AsyncHelper.RunSync(this.f(false, false));
 					reconnected = true;
 				}
 				if (hostResult[0].Length > 0)

@@ -306,7 +306,7 @@ namespace CloudStorage
               {
                 // An empty chunk-size line reports error 164, and the state is not advanced.
                 ApiException ChunkSizeError = new ApiException(164, "Illegal or missing hexadecimal sequence in chunked-encoding.");
-                FireError(ChunkSizeError.U(), ChunkSizeError.Y());
+                FireError(ChunkSizeError.GetCode(), ChunkSizeError.GetMessage());
                 D(ChunkSizeError);
                 ChunkSizeError = null;
               }
@@ -496,7 +496,7 @@ namespace CloudStorage
               if (!ByteBuffer3.S(fqu, CharsetHolder.awe))
               {
                 ApiException ChunkError = new ApiException(164, "Malformed encoding found in chunked-encoding.");
-                FireError(ChunkError.U(), ChunkError.Y());
+                FireError(ChunkError.GetCode(), ChunkError.GetMessage());
                 D(ChunkError);
                 ChunkError = null;
               }

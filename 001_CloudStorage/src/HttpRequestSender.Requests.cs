@@ -55,7 +55,7 @@ namespace CloudStorage
 				}
 				catch (Exception compressException)
 				{
-					FireError(305, "Faield to compress the post data: " + ApiException.b(compressException));
+					FireError(305, "Faield to compress the post data: " + ApiException.ErrorMessage(compressException));
 					return null;
 				}
 			}
@@ -269,7 +269,7 @@ namespace CloudStorage
 					bool needsRetry = false;
 					if (awo != null)
 					{
-						int statusCode = awo.U();
+						int statusCode = awo.GetCode();
 						switch (statusCode)
 						{
 							case 151:

@@ -104,7 +104,7 @@ namespace CloudStorage
 						}
 						catch (IOException ex)
 						{
-							throw new ApiException(ex, 151, "Cannot open AttachedFile: " + ApiException.b(ex));
+							throw new ApiException(ex, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ex));
 						}
 					}
 				}
@@ -184,7 +184,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				string text = "Cannot upload " + fileName + ": " + ApiException.ErrorMessage(ex);
 				throw new ApiException(ex, 151, text);
 			}
 			finally
@@ -224,7 +224,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				string text = "Cannot upload " + fileName + ": " + ApiException.ErrorMessage(ex);
 				throw new ApiException(ex, 151, text);
 			}
 			finally

@@ -217,7 +217,7 @@ namespace CloudStorage {
 			// cookieJar, ExtraHeaders or ProxySettings see stale objects after a Reset, because
 			// those are replaced with new instances.
 			if (connectionPool == null) connectionPool = new Http2ClientSession(this);
-			AsyncHelper.J(this.oh(false));
+			AsyncHelper.RunSync(this.oh(false));
 			ggw = 80;
 			ResetConnection();
 			connectionPool2 = new ConnectionPool(eventListener,awr,this);
@@ -312,7 +312,7 @@ namespace CloudStorage {
 
 		public virtual void ApplyRequestConfig(IAuthMethod source)
 		{
-			AsyncHelper.J(l(source));
+			AsyncHelper.RunSync(l(source));
 			// base.k is cleared only when a source is given.
 			if (source != null) base.k = "";
 		}

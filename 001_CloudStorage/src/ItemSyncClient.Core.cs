@@ -49,7 +49,7 @@ base.GB(value);
   // first.
   for (int i = 0; i < extraParams.Count; i++) {
    QueryParam param = (QueryParam) extraParams[i];
-   AddHeader(param.x(), param.I());
+   AddHeader(param.GetName(), param.GetValue());
   }
  }
  // Query text already in the base or upload address is split off here and re-added as parameters,
@@ -61,8 +61,8 @@ base.GB(value);
   url.KeepRange(0, queryIndex);
   var pair = new TextBuffer2();
   var value = new TextBuffer2();
-  for (int i = 0; i < pairs.U(); i++) {
-   pair.Set(pairs.U(i));
+  for (int i = 0; i < pairs.Count(); i++) {
+   pair.Set(pairs.Get(i));
    int separator = pair.IndexOf('=');
    // A pair with no '=' or nothing after it gets an empty value; the name is then cut to the text
    // before '='.
@@ -228,15 +228,15 @@ AddHeaderIfValue("type", userListType.GetText());
   // The first parameter opens the query with '?' and the rest join with '&'; the values come in
   // the order they were added.
   url.Append((i > 0) ? '&' : '?');
-  url.AppendUrlEncoded(param.x());
+  url.AppendUrlEncoded(param.GetName());
   url.Append('=');
   // Upload-chunk values are appended as they stand, while every other operation writes them
   // through the same call that writes the names.
   if (operation == 8) {
-    url.Append(param.I());
+    url.Append(param.GetValue());
   }
   else {
-    url.AppendUrlEncoded(param.I());
+    url.AppendUrlEncoded(param.GetValue());
   }
  }
  }
@@ -365,10 +365,10 @@ AddHeaderIfValue("type", userListType.GetText());
     shareBody.C("\"Items\":[");
     // Items go as bare id strings in the email form and as {"Id":...} objects otherwise; the last
     // item closes the array. With no ids the array is never closed.
-    for (int i = 0; i < itemIds.U(); i++) {
+    for (int i = 0; i < itemIds.Count(); i++) {
      shareBody.C(forEmail ? "\"" : "{\"Id\":\"");
-     shareBody.C(itemIds.U(i));
-     if (!(i == itemIds.U() - 1)) {
+     shareBody.C(itemIds.Get(i));
+     if (!(i == itemIds.Count() - 1)) {
        shareBody.C(forEmail ? "\"," : "\"},\r\n");
      }
      else {
@@ -392,11 +392,11 @@ AddHeaderIfValue("type", userListType.GetText());
     shareBody.C("\"Emails\":[");
     // The closing bracket is written only after the last address, so an empty email list leaves
     // the array open.
-    for (int i = 0; i < emails.U(); i++) {
+    for (int i = 0; i < emails.Count(); i++) {
       shareBody.C("\"");
-      shareBody.C(emails.U(i));
+      shareBody.C(emails.Get(i));
       shareBody.C("\"");
-      if (!(i == emails.U() - 1)) {
+      if (!(i == emails.Count() - 1)) {
         shareBody.C(",");
       }
       else {
@@ -611,7 +611,7 @@ AddHeaderIfValue("type", userListType.GetText());
     await ExecuteCommandAsync(10);
   }
   finally {
-    itemIds.Y();
+    itemIds.Clear();
   }
   return etn.GetText();
  }

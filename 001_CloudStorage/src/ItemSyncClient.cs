@@ -172,8 +172,8 @@ namespace CloudStorage
 			// The authorize endpoint is set again here, so a reset restores the same endpoint the
 			// constructor set.
 			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
-			itemIds.Y();
-			emails.Y();
+			itemIds.Clear();
+			emails.Clear();
 		}
 		public LinkOptionsData GetAccountInfo()
 		{

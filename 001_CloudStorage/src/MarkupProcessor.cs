@@ -54,7 +54,7 @@ namespace CloudStorage
 			{
 				// The constructor reuses ProcessAsync to bring every field to its reset state. An
 				// ApiException there is swallowed, so construction never fails on it.
-				AsyncHelper.J(ProcessAsync());
+				AsyncHelper.RunSync(ProcessAsync());
 			}
 			catch (ApiException)
 			{
@@ -187,7 +187,7 @@ namespace CloudStorage
 			{
 				// Read failures surface as ApiException 305. When a stream was the source, the
 				// file name in the message is empty.
-				throw new ApiException(305, "Can't read file \"" + inputFile + "\": " + ApiException.b(ex));
+				throw new ApiException(305, "Can't read file \"" + inputFile + "\": " + ApiException.ErrorMessage(ex));
 			}
 			finally
 			{

@@ -212,7 +212,7 @@ namespace CloudStorage {
 				}
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 305, "Can't write output: " + ApiException.b(ex));
+				throw new ApiException(ex, 305, "Can't write output: " + ApiException.ErrorMessage(ex));
 			}
 		}
 

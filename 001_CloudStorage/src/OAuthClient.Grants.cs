@@ -129,7 +129,7 @@ namespace CloudStorage {
 				this.hdt.J(true);
 				// The deadline is now plus BrowserResponseTimeout scaled by asy. A timeout of 0 or
 				// less means the wait has no limit.
-				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
 				// The wait ends when the listener stops or hef is set.
 				while (this.hdt.x() && !this.hef) {
 					await this.k();
@@ -140,7 +140,7 @@ namespace CloudStorage {
 					}
 					// On timeout the listener is stopped and closed before 201 is thrown, so it is
 					// not left open.
-					if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+					if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
 						this.hdt.J(false);
 						await this.fo();
 						throw new ApiException(201, "Timeout.");
@@ -260,7 +260,7 @@ namespace CloudStorage {
 				}
 				if (this.hdt.M()) {
 					this.hdt.J(true);
-					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
 					while (this.hdt.x() && !this.hef) {
 						await this.k();
 						await this.hdt.k();
@@ -268,7 +268,7 @@ namespace CloudStorage {
 						{
 							this.hdt.J(false);
 						}
-						if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+						if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
 							this.hdt.J(false);
 							await this.fo();
 							throw new ApiException(201, "Timeout.");
@@ -303,11 +303,11 @@ namespace CloudStorage {
 				FormBody.Append("&scope=");
 				FormBody.AppendUrlEncoded(this.f);
 			}
-			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.U(); FieldIndex++) {
+			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.Count(); FieldIndex++) {
 				FormBody.Append("&");
-				FormBody.Append(this.FormVarNames.U(FieldIndex));
+				FormBody.Append(this.FormVarNames.Get(FieldIndex));
 				FormBody.Append("=");
-				FormBody.AppendUrlEncoded(this.FormVarValues.U(FieldIndex));
+				FormBody.AppendUrlEncoded(this.FormVarValues.Get(FieldIndex));
 			}
 			try {
 				this.ir((this.Username.Length > 0) ? this.Username : this.P);

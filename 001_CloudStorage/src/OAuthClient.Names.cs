@@ -331,9 +331,9 @@ namespace CloudStorage {
 
 		/// <summary>Splits text at a separator into items.</summary>
 		private void v(string text, string separator, StringList2 items) {
-			items.Y();
+			items.Clear();
 			if (string.IsNullOrEmpty(text)) return;
-			foreach (string item in text.Split(new[] { separator }, StringSplitOptions.None)) items.b(item);
+			foreach (string item in text.Split(new[] { separator }, StringSplitOptions.None)) items.Add(item);
 		}
 
 		// Static helpers.

@@ -9,11 +9,11 @@ namespace CloudStorage {
     /// </summary>
     internal async System.Threading.Tasks.Task LockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
-      long deadline = MonotonicClock.v() + (long)2000;
+      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
       string lockError = null;
       // Each pass is followed by an awaited pause, so other work can run while the lock is
       // contended.
-      while (MonotonicClock.v() < deadline) {
+      while (MonotonicClock.NowMilliseconds() < deadline) {
         FileInfo lockFile = new FileInfo(lockFilePath);
         if (!lockFile.Y()) {
           try {
@@ -28,10 +28,10 @@ namespace CloudStorage {
             }
           } catch (System.IO.IOException ioError) {
             if (lockError == null) {
-              lockError = ApiException.b(ioError);
+              lockError = ApiException.ErrorMessage(ioError);
             }
           }
-        } else if (lockFile.I() < MonotonicClock.v() - 2000) {
+        } else if (lockFile.I() < MonotonicClock.NowMilliseconds() - 2000) {
           try {
             lockFile.M();
           } catch (Exception) {
@@ -54,8 +54,8 @@ namespace CloudStorage {
     internal async System.Threading.Tasks.Task UnlockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
       string unlockError = null;
-      long deadline = MonotonicClock.v() + (long)2000;
-      while (MonotonicClock.v() < deadline) {
+      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
+      while (MonotonicClock.NowMilliseconds() < deadline) {
         FileInfo lockFile = new FileInfo(lockFilePath);
         if (!lockFile.Y()) {
           return;
@@ -67,7 +67,7 @@ namespace CloudStorage {
           }
         } catch (Exception caughtError) {
           if (unlockError == null) {
-            unlockError = ApiException.b(caughtError);
+            unlockError = ApiException.ErrorMessage(caughtError);
           }
         }
         await k();
@@ -210,7 +210,7 @@ namespace CloudStorage {
               iT("File '" + Xi + "' doesn't exist.");
             }
           } catch (Exception caughtError) {
-            FireError(305, "Failed to read OAuth token information from file '" + Xi + "'. " + ApiException.b(caughtError));
+            FireError(305, "Failed to read OAuth token information from file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (needsRewrite) {
@@ -240,7 +240,7 @@ namespace CloudStorage {
             await ab(Xi);
             flag = false;
           } catch (Exception caughtError) {
-            throw new ApiException(304, "Failed to write OAuth token information to file '" + Xi + "'. " + ApiException.b(caughtError));
+            throw new ApiException(304, "Failed to write OAuth token information to file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (flag) {
@@ -345,7 +345,7 @@ namespace CloudStorage {
       // A failed request is rethrown with its original code and the "error" field text, which is
       // empty when the JSON had no such key.
       if (loginError != null) {
-        throw new ApiException(loginError.U(), errorDescription);
+        throw new ApiException(loginError.GetCode(), errorDescription);
       }
     }
     #pragma warning restore 1591

@@ -60,7 +60,7 @@ internal partial class OAuthClient: HttpRequestSender {
     H(M(), x(), l(), K(), T(), b(), tokens, refreshTokens, timestamps, lifetimes);
     // A cached token is reused only while under 90% of its lifetime has passed; with a 3600 s
     // lifetime that is 3,240,000 ms after the timestamp.
-    if ((0 < tokens[0].Length) && (MonotonicClock.v() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
+    if ((0 < tokens[0].Length) && (MonotonicClock.NowMilliseconds() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
 
     if (interactive) {
       if (fd()) {
@@ -78,7 +78,7 @@ internal partial class OAuthClient: HttpRequestSender {
 
     // Refresh only when a refresh token exists and the access token is missing or past the same
     // 90% mark; otherwise a full grant runs.
-    if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.v() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
+    if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.NowMilliseconds() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
       #pragma warning disable CS0618 // Type or member is obsolete
       iT("Refreshing OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
@@ -94,7 +94,7 @@ internal partial class OAuthClient: HttpRequestSender {
     string token = header;
     // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
     if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.SubstringFrom(token, "Bearer ".Length);
-    timestamps[0] = MonotonicClock.v();
+    timestamps[0] = MonotonicClock.NowMilliseconds();
     lifetimes[0] = pC();
     #pragma warning disable CS0618 // Type or member is obsolete
     iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
@@ -235,11 +235,11 @@ internal partial class OAuthClient: HttpRequestSender {
       body.Append("&scope=");
       body.AppendUrlEncoded(f);
     }
-    for (int index = 0; index < FormVarNames.U(); index++) {
+    for (int index = 0; index < FormVarNames.Count(); index++) {
       body.Append("&");
-      body.Append(FormVarNames.U(index));
+      body.Append(FormVarNames.Get(index));
       body.Append("=");
-      body.AppendUrlEncoded(FormVarValues.U(index));
+      body.AppendUrlEncoded(FormVarValues.Get(index));
     }
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.

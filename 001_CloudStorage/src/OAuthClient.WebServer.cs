@@ -37,16 +37,16 @@ namespace CloudStorage
 			{
 				StringList2 pair = new StringList2();
 				int pairIndex;
-				for (pairIndex = 0; pairIndex < pairs.U(); pairIndex++)
+				for (pairIndex = 0; pairIndex < pairs.Count(); pairIndex++)
 				{
-					pair.Y();
-					this.v(pairs.U(pairIndex), "=", pair);
+					pair.Clear();
+					this.v(pairs.Get(pairIndex), "=", pair);
 
 					// The AS may return a "key" with no "value".
-					if (pair.U() == 2)
+					if (pair.Count() == 2)
 					{
-						pair.e(1, StringUtil2.T(pair.U(1)));
-						this.hdr.Add(new HttpHeader(pair.U(0), pair.U(1), false));
+						pair.SetItem(1, StringUtil2.T(pair.Get(1)));
+						this.hdr.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
 					}
 				}
 			}

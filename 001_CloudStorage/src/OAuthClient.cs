@@ -11,7 +11,7 @@ namespace CloudStorage {
             // both before and after the wait.
             while (!(this.pollState.IsEmpty()))
             {
-                AsyncHelper.J(CollectionUtil.n(this.awr, 20));
+                AsyncHelper.RunSync(CollectionUtil.n(this.awr, 20));
             }
 
             CollectionUtil.i(this.awr);
@@ -488,12 +488,12 @@ namespace CloudStorage {
             // FormVarValues is read at the same index, so it must have at least as many entries as
             // FormVarNames.
             int index;
-            for (index = 0; (index < this.FormVarNames.U()); index = (index + 1))
+            for (index = 0; (index < this.FormVarNames.Count()); index = (index + 1))
             {
                 body.Append("&");
-                body.Append(this.FormVarNames.U(index));
+                body.Append(this.FormVarNames.Get(index));
                 body.Append("=");
-                body.AppendUrlEncoded(this.FormVarValues.U(index));
+                body.AppendUrlEncoded(this.FormVarValues.Get(index));
             }
 
             await this.e(this.hds, body.GetText(), true);

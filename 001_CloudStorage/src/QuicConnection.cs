@@ -190,7 +190,7 @@ namespace CloudStorage
 				// activity at tick 100000, the timeout fires once the clock passes 130000. Zeroing
 				// lastActivity before throwing stops the same timeout from being raised again on
 				// the next check.
-				if (idleTimeoutMs + lastActivity < MonotonicClock.v())
+				if (idleTimeoutMs + lastActivity < MonotonicClock.NowMilliseconds())
 				{
 					lastActivity = 0L;
 					throw new ApiException(1005, "Idle timeout");
@@ -325,7 +325,7 @@ namespace CloudStorage
 						{
 							// A parse failure drops only the remainder of this datagram. The
 							// connection stays up and the error goes to the error hook.
-							ReportError(ApiException.n(ex), "Failed to parse the received packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the received packet: " + ApiException.ErrorMessage(ex));
 							break;
 						}
 						await ProcessFramesAsync(packet);
@@ -352,9 +352,9 @@ namespace CloudStorage
 					// The default handshake deadline is 60 seconds. ConnectionTimeout, when
 					// positive, overrides it, and otherwise a positive base timeout does. For
 					// example, ConnectionTimeout = 10 gives a deadline of now + 10000 ms.
-					long deadline = MonotonicClock.v() + 60000L;
-					if (connectionTimeoutSeconds > 0) deadline = MonotonicClock.v() + connectionTimeoutSeconds * 1000;
-					else if (o() > 0) deadline = MonotonicClock.v() + o() * 1000;
+					long deadline = MonotonicClock.NowMilliseconds() + 60000L;
+					if (connectionTimeoutSeconds > 0) deadline = MonotonicClock.NowMilliseconds() + connectionTimeoutSeconds * 1000;
+					else if (o() > 0) deadline = MonotonicClock.NowMilliseconds() + o() * 1000;
 					connectionState = 1;
 					// The sender loop is started only once per activation, so reconnecting while
 					// still active reuses the running loop.
@@ -366,7 +366,7 @@ namespace CloudStorage
 					await SendClientHelloAsync(null);
 					// The connected state (4) is set from frame processing when HANDSHAKE_DONE
 					// arrives. This loop only waits for that state or for the deadline.
-					while (!IsConnected() && MonotonicClock.v() < deadline)
+					while (!IsConnected() && MonotonicClock.NowMilliseconds() < deadline)
 					{
 						await k();
 					}
@@ -448,7 +448,7 @@ namespace CloudStorage
 						// Only error code 135 is treated as a temporary refusal: the loop waits
 						// until the stream reports Z and then retries. Every other error
 						// propagates to the caller.
-						if (error.U() != 135) throw error;
+						if (error.GetCode() != 135) throw error;
 						while (!stream.Z())
 						{
 							await k();
@@ -502,8 +502,8 @@ namespace CloudStorage
 				// of 1500 ms gives 4500 ms, which is capped to 3000 ms by the default of 3.
 				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().O);
 				if (maxCloseDelaySeconds >= 0 && closeDelay > maxCloseDelaySeconds * 1000) closeDelay = maxCloseDelaySeconds * 1000;
-				long deadline = closeDelay + MonotonicClock.v();
-				while (MonotonicClock.v() < deadline)
+				long deadline = closeDelay + MonotonicClock.NowMilliseconds();
+				while (MonotonicClock.NowMilliseconds() < deadline)
 				{
 					await k();
 				}
@@ -610,7 +610,7 @@ namespace CloudStorage
 						// An ACK arriving in space 1 (Handshake) marks the handshake as
 						// acknowledged, which makes IsAppDataReady true before 1-RTT keys exist.
 						if (packet.uh() == 1) handshakeAcked = true;
-						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.v());
+						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
 						break;
 					case 3:
 						ReportError(1999, "Receive unsupported frame: ACK_ECN");
@@ -891,7 +891,7 @@ namespace CloudStorage
 			// the next ack-eliciting send also restarts it once.
 			if (idleTimeoutMs > 0L)
 			{
-				lastActivity = MonotonicClock.v();
+				lastActivity = MonotonicClock.NowMilliseconds();
 				lastAckElicitingTicks = lastActivity;
 			}
 		}
@@ -994,7 +994,7 @@ namespace CloudStorage
 				// and 30000 ms after the last activity.
 				if (!sent && idleTimeoutMs > 0L && lastActivity > 0L && keepAlive)
 				{
-					long remaining = idleTimeoutMs + lastActivity - MonotonicClock.v();
+					long remaining = idleTimeoutMs + lastActivity - MonotonicClock.NowMilliseconds();
 					if (remaining > 0L && remaining < 1000L)
 					{
 						sent = await TrySendPacketAsync(2, true);
@@ -1031,7 +1031,7 @@ namespace CloudStorage
 			if (timer == 0L) return 20;
 			// The result can be zero or negative, in which case the loop runs again without
 			// sleeping.
-			return Math.Min(20, (int)(MonotonicClock.v() - timer));
+			return Math.Min(20, (int)(MonotonicClock.NowMilliseconds() - timer));
 		}
 
 		private async Task<bool> TrySendPacketAsync(int space, bool probe)
@@ -1282,7 +1282,7 @@ namespace CloudStorage
 		private void CheckLossTimer()
 		{
 			long timer = packetNumbers.lossDetectionTimer;
-			if (timer > 0L && MonotonicClock.v() > timer)
+			if (timer > 0L && MonotonicClock.NowMilliseconds() > timer)
 			{
 				packetNumbers.OnLossDetectionTimeout();
 			}
@@ -1383,7 +1383,7 @@ namespace CloudStorage
 						}
 						catch (ApiException ex)
 						{
-							if (ex.U() == 135)
+							if (ex.GetCode() == 135)
 							{
 								canSend = false;
 							}
@@ -1399,7 +1399,7 @@ namespace CloudStorage
 				// period. Clearing the marker keeps later sends from extending it.
 				if (lastAckElicitingTicks > 0L && packet.b())
 				{
-					lastActivity = MonotonicClock.v();
+					lastActivity = MonotonicClock.NowMilliseconds();
 					lastAckElicitingTicks = 0L;
 				}
 			}
@@ -1771,7 +1771,7 @@ namespace CloudStorage
 						}
 						catch (Exception ex)
 						{
-							ReportError(ApiException.n(ex), "Failed to parse the queued handshake packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the queued handshake packet: " + ApiException.ErrorMessage(ex));
 						}
 					}
 					pendingHandshakePackets.Clear();
@@ -1792,7 +1792,7 @@ namespace CloudStorage
 						}
 						catch (Exception ex)
 						{
-							ReportError(ApiException.n(ex), "Failed to parse the queued App packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the queued App packet: " + ApiException.ErrorMessage(ex));
 						}
 					}
 					pendingAppPackets.Clear();

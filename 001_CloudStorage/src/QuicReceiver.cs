@@ -27,7 +27,7 @@ namespace CloudStorage
 		public void OnPacketSent(QuicPacket c)
 		{
 			long u = c.r();
-			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.v());
+			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.NowMilliseconds());
 			this.SentPackets.Insert(u, (object)p1);
 			if (u > this.LargestSent)
 			{
@@ -161,7 +161,7 @@ namespace CloudStorage
 			this.LossTime2 = 0;
 			long timeThreshold = (long)(PacketNumberSpace.TimeThreshold * Math.Max(this.sendManager.congestionController.C(), this.sendManager.congestionController.J()));
 			timeThreshold = Math.Max(timeThreshold, 1L);
-			long lossTime = MonotonicClock.v() - timeThreshold;
+			long lossTime = MonotonicClock.NowMilliseconds() - timeThreshold;
 			KeyOrderedList.PacketNode node;
 			node = this.SentPackets.First();
 			while (node != null)
@@ -486,13 +486,13 @@ namespace CloudStorage
 				{
 					return new long[]
 					{
-						MonotonicClock.v() + dur,
+						MonotonicClock.NowMilliseconds() + dur,
 						(long)1
 					};
 				}
 				return new long[]
 				{
-					MonotonicClock.v() + dur,
+					MonotonicClock.NowMilliseconds() + dur,
 					(long)0
 				};
 			}
@@ -597,7 +597,7 @@ namespace CloudStorage
 			if (!(packetNumber < this.largestReceivedPacket))
 			{
 				this.largestReceivedPacket = packetNumber;
-				this.largestReceivedTime = MonotonicClock.v();
+				this.largestReceivedTime = MonotonicClock.NowMilliseconds();
 			}
 			bool added = this.ackRanges.C(packetNumber);
 			bool h = a.b();
@@ -674,7 +674,7 @@ namespace CloudStorage
 			{
 				return null;
 			}
-			long now = MonotonicClock.v();
+			long now = MonotonicClock.NowMilliseconds();
 			if (a)
 			{
 				if (!this.ackQueued && (this.ackTimerDeadline == 0 || this.ackTimerDeadline < now))

@@ -135,7 +135,7 @@ namespace CloudStorage {
 				latest = Math.Max(latest, info.l);
 			}
 			if (latest > recoveryStart) {
-				recoveryStart = MonotonicClock.v();
+				recoveryStart = MonotonicClock.NowMilliseconds();
 				congestionWindow = Math.Max(congestionWindow / 2, 2 * MaxDatagramSize);
 				slowStartThreshold = congestionWindow;
 			}

@@ -147,7 +147,7 @@ namespace CloudStorage {
 		internal async Task<Response> SendAsync(string method, string bucketName, string objectName, string[] query, string[] headers, byte[] body, CancellationToken cancellationToken) {
 			ObjectList q = new ObjectList(), h = new ObjectList();
 			for (int i = 0; i + 1 < (query ?? new string[0]).Length; i += 2) q.Add(new NameValuePair(query[i], query[i + 1]));
-			foreach (QueryParam p in queryParams) q.Add(new NameValuePair(p.x(), p.I()));
+			foreach (QueryParam p in queryParams) q.Add(new NameValuePair(p.GetName(), p.GetValue()));
 			for (int i = 0; i + 1 < (headers ?? new string[0]).Length; i += 2) h.Add(new NameValuePair(headers[i], headers[i + 1]));
 			foreach (string line in otherHeaders.Split(new[] { "\r\n", "\n" }, StringSplitOptions.RemoveEmptyEntries)) {
 				int colon = line.IndexOf(':');
@@ -329,7 +329,7 @@ namespace CloudStorage {
 
 		private string[] PutHeaders() {
 			string[] h = new string[metadata.Count * 2];
-			for (int i = 0; i < metadata.Count; i++) { QueryParam m = (QueryParam)metadata[i]; h[2 * i] = "x-amz-meta-" + m.x(); h[2 * i + 1] = m.I(); }
+			for (int i = 0; i < metadata.Count; i++) { QueryParam m = (QueryParam)metadata[i]; h[2 * i] = "x-amz-meta-" + m.GetName(); h[2 * i + 1] = m.GetValue(); }
 			return h;
 		}
 

@@ -71,9 +71,9 @@ namespace CloudStorage {
 			SortedDictionary<string, string> msHeaders = new SortedDictionary<string, string>(StringComparer.Ordinal);
 			for (int i = 0; i < headers.Count; i++) {
 				QueryParam h = (QueryParam)headers[i];
-				string name = h.x().Trim().ToLowerInvariant();
+				string name = h.GetName().Trim().ToLowerInvariant();
 				if (!name.StartsWith("x-ms-", StringComparison.Ordinal)) continue;
-				string value = h.I().Trim();
+				string value = h.GetValue().Trim();
 				msHeaders[name] = msHeaders.ContainsKey(name) ? msHeaders[name] + "," + value : value;
 			}
 			foreach (KeyValuePair<string, string> h in msHeaders) s.Append(h.Key).Append(':').Append(h.Value).Append('\n');
@@ -83,9 +83,9 @@ namespace CloudStorage {
 			if (queryParams != null) {
 				for (int i = 0; i < queryParams.Count; i++) {
 					QueryParam q = (QueryParam)queryParams[i];
-					string name = q.x().ToLowerInvariant();
+					string name = q.GetName().ToLowerInvariant();
 					if (!query.ContainsKey(name)) query[name] = new List<string>();
-					query[name].Add(q.I());
+					query[name].Add(q.GetValue());
 				}
 			}
 			foreach (KeyValuePair<string, List<string>> q in query) {
@@ -145,7 +145,7 @@ namespace CloudStorage {
 			if (list == null) return null;
 			for (int i = 0; i < list.Count; i++) {
 				QueryParam p = (QueryParam)list[i];
-				if (string.Equals(p.x().Trim(), name, StringComparison.OrdinalIgnoreCase)) return p.I().Trim();
+				if (string.Equals(p.GetName().Trim(), name, StringComparison.OrdinalIgnoreCase)) return p.GetValue().Trim();
 			}
 			return null;
 		}

@@ -61,7 +61,7 @@ namespace CloudStorage {
 			if (query != null) {
 				foreach (object item in query) {
 					QueryParam param = item as QueryParam;
-					if (param != null) pairs.Add(new KeyValuePair<string, string>(Encode(param.x()), Encode(param.I())));
+					if (param != null) pairs.Add(new KeyValuePair<string, string>(Encode(param.GetName()), Encode(param.GetValue())));
 				}
 			}
 			pairs.Sort((a, b) => {
@@ -80,8 +80,8 @@ namespace CloudStorage {
 			foreach (object item in headers) {
 				QueryParam header = item as QueryParam;
 				if (header == null) continue;
-				string name = header.x().Trim().ToLowerInvariant();
-				string value = string.Join(" ", header.I().Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries));
+				string name = header.GetName().Trim().ToLowerInvariant();
+				string value = string.Join(" ", header.GetValue().Trim().Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries));
 				string existing;
 				signed[name] = signed.TryGetValue(name, out existing) ? existing + "," + value : value;
 			}

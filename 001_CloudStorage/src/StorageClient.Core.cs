@@ -52,7 +52,7 @@ namespace CloudStorage {
         // Copy all parameters
         for(i = 0; (i < this.folderItems.Count); i = (i + 1)) {
           QueryParam prm = ((QueryParam)(this.folderItems[i]));
-          AddHeader(prm.x(), prm.I());
+          AddHeader(prm.GetName(), prm.GetValue());
         }
       }
       // A result above -1 means the address already carries its own query. Those pairs are moved
@@ -66,8 +66,8 @@ namespace CloudStorage {
         TextBuffer2 name = new TextBuffer2();
         TextBuffer2 value = new TextBuffer2();
         int k;
-        for(k = 0; (k < qsPairs.U()); k = (k + 1)) {
-          name.Set(qsPairs.U(k));
+        for(k = 0; (k < qsPairs.Count()); k = (k + 1)) {
+          name.Set(qsPairs.Get(k));
           int j = name.IndexOf('=');
           // A pair whose '=' sits at position 0 with text after it has no name and is dropped. A
           // pair with no '=', or with '=' as its last character, takes the else branch and keeps
@@ -93,9 +93,9 @@ namespace CloudStorage {
         // The first parameter is preceded by '?' and every later one by '&'. For example, two
         // parameters a and b give "?a=1&b=2" after the base address.
         ab.Append(((i > 0) ? ('&') : ('?')));
-        ab.AppendUrlEncoded(prm.x());
+        ab.AppendUrlEncoded(prm.GetName());
         ab.Append('=');
-        ab.AppendUrlEncoded(prm.I());
+        ab.AppendUrlEncoded(prm.GetValue());
       }
     }
 

@@ -29,7 +29,7 @@ namespace CloudStorage {
       catch (ApiException ApiError) {
         // On error 702 the same request is retried once with "/trash" appended; any other error is
         // rethrown unchanged.
-        if (ApiError.U() == 702) {
+        if (ApiError.GetCode() == 702) {
           Request.Append("/trash");
           await T(Request.GetText(), 1, "");
         }
@@ -85,9 +85,9 @@ namespace CloudStorage {
           if (AncestorIndex > -1) {
             QueryParam Ancestor = (QueryParam)folderItems[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
-            AncestorRequest.Set(Ancestor.I());
+            AncestorRequest.Set(Ancestor.GetValue());
             AncestorRequest.Replace("d:", "");
-            Ancestor.e(AncestorRequest.GetText());
+            Ancestor.SetValue(AncestorRequest.GetText());
           }
           break;
         case 3:

@@ -18,7 +18,7 @@ namespace CloudStorage
 
             // Initialization starts only after the authorizer has its authorize and token
             // endpoints set.
-            AsyncHelper.J(InitializeAsync());
+            AsyncHelper.RunSync(InitializeAsync());
         }
 
         public TransferState GetPageMetadata()

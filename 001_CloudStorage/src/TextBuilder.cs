@@ -67,15 +67,15 @@ namespace CloudStorage {
 		public QueryParam() { }
 		public QueryParam(string name, string value) { this.name = name ?? ""; this.value = value ?? ""; }
 
-		public string x() { return name; }
-		public string I() { return value; }
-		public void v(string text) { name = text ?? ""; }
-		public void e(string text) { value = text ?? ""; }
-		public void M(int number) { value = number.ToString(); }
+		public string GetName() { return name; }
+		public string GetValue() { return value; }
+		public void SetName(string text) { name = text ?? ""; }
+		public void SetValue(string text) { value = text ?? ""; }
+		public void SetValue(int number) { value = number.ToString(); }
 		/// <summary>Takes "name: value" from a header line split at colon (both trimmed).</summary>
-		public void C(string line, int colon) { name = line.Substring(0, colon).Trim(); value = line.Substring(colon + 1).Trim(); }
+		public void SetFromLine(string line, int colon) { name = line.Substring(0, colon).Trim(); value = line.Substring(colon + 1).Trim(); }
 		/// <summary>Appends to the value (a folded header's continuation).</summary>
-		public void l(string text) { value += text; }
-		public void a(long number) { value = number.ToString(); }
+		public void AppendValue(string text) { value += text; }
+		public void SetValue(long number) { value = number.ToString(); }
 	}
 }

@@ -52,7 +52,7 @@ namespace CloudStorage {
 
     public TransferBase(object owner, object ints) : base(owner, ints) {
       if (owner is ICertificateHolder) EventOwner = (ICertificateHolder)owner;
-      AsyncHelper.J(InitAsync());
+      AsyncHelper.RunSync(InitAsync());
     }
 
     private async System.Threading.Tasks.Task InitAsync() {
@@ -155,8 +155,8 @@ namespace CloudStorage {
     public void SetLocalFile(string value) {
       LocalFileStore.J(value);
       if (LocalFileStore.uz() != 0) {
-        AsyncHelper.J(SetDownloadStreamAsync(null));
-        AsyncHelper.J(SetUploadStreamAsync(null));
+        AsyncHelper.RunSync(SetDownloadStreamAsync(null));
+        AsyncHelper.RunSync(SetUploadStreamAsync(null));
       }
     }
 
@@ -368,7 +368,7 @@ namespace CloudStorage {
         UploadStream.g.Seek(position, System.IO.SeekOrigin.Begin);
       }
       catch (System.IO.IOException ex) {
-        throw new ApiException(612, ApiException.b(ex));
+        throw new ApiException(612, ApiException.ErrorMessage(ex));
       }
     }
 
@@ -535,7 +535,7 @@ namespace CloudStorage {
           output = new CertFileStream(fileName);
         }
         catch (System.IO.FileNotFoundException ex) {
-          throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(306, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
 
         if (inputStream != null) {
@@ -550,7 +550,7 @@ namespace CloudStorage {
             input = new FileUploadStream(GetLocalFilePath());
           }
           catch (System.IO.FileNotFoundException ex) {
-            throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+            throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
           }
         }
       }
@@ -559,7 +559,7 @@ namespace CloudStorage {
           input = new FileUploadStream(fileName);
         }
         catch (System.IO.FileNotFoundException ex) {
-          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
 
         if (GetLength(GetLocalFilePath()) > 0) {
@@ -572,7 +572,7 @@ namespace CloudStorage {
             output = new CertFileStream(GetLocalFilePath());
           }
           catch (System.IO.FileNotFoundException ex) {
-            throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+            throw new ApiException(306, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
           }
         }
         else {
@@ -632,7 +632,7 @@ namespace CloudStorage {
                   transformedBuffer.J(outBytes, numOutBytes);
                 }
                 catch (System.Exception ex) {
-                  throw new ApiException(ApiException.b(ex));
+                  throw new ApiException(ApiException.ErrorMessage(ex));
                 }
                 pendingBuffer.n(blockBytes);
               }
@@ -649,13 +649,13 @@ namespace CloudStorage {
             finalBytes = transform.TransformFinalBlock(pendingBuffer.b(), 0, pendingBuffer.r());
           }
           catch (System.Exception ex) {
-            int code = ApiException.n(ex);
-            throw new ApiException(code, ApiException.b(ex));
+            int code = ApiException.ErrorCode(ex);
+            throw new ApiException(code, ApiException.ErrorMessage(ex));
           }
           output.Write(finalBytes);
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
       }
       finally {
@@ -763,7 +763,7 @@ namespace CloudStorage {
           new FileInfo(this.GetLocalFilePath()).x();
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(611, ApiException.b(ex));
+          throw new ApiException(611, ApiException.ErrorMessage(ex));
         }
       }
     }
@@ -943,8 +943,8 @@ namespace CloudStorage {
           }
           catch (System.IO.IOException ex) {
             chunk.l();
-            if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.b(ex));
-            throw new ApiException(612, "Error when reading stream: " + ApiException.b(ex));
+            if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.ErrorMessage(ex));
+            throw new ApiException(612, "Error when reading stream: " + ApiException.ErrorMessage(ex));
           }
         }
       }
@@ -1038,7 +1038,7 @@ namespace CloudStorage {
           UploadStream.CloseStream();
         }
         catch (System.Exception ex) {
-          throw new ApiException(612, "Error when closing stream: " + ApiException.b(ex));
+          throw new ApiException(612, "Error when closing stream: " + ApiException.ErrorMessage(ex));
         }
       }
       if (ownsFile) {
@@ -1046,7 +1046,7 @@ namespace CloudStorage {
           fileStream.CloseStream();
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(611, "Error when closing file: " + ApiException.b(ex));
+          throw new ApiException(611, "Error when closing file: " + ApiException.ErrorMessage(ex));
         }
       }
     }
@@ -1243,7 +1243,7 @@ namespace CloudStorage {
       TextBuffer2 body = new TextBuffer2();
       if (error != null) {
         ReadBodyText(body);
-        if (body.Length() > 0 && error.U() != 301 && error.U() != 201) {
+        if (body.Length() > 0 && error.GetCode() != 301 && error.GetCode() != 201) {
           await ReportErrorAsync(body);
         }
         else {
@@ -1306,15 +1306,15 @@ namespace CloudStorage {
 
     protected internal void AddRequestHeaderInt(string name, int value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.M(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(RequestHeaders, header, true);
     }
 
     protected internal void AddRequestHeaderLong(string name, long value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.a(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(RequestHeaders, header, true);
     }
 
@@ -1324,15 +1324,15 @@ namespace CloudStorage {
 
     protected internal void AddHeaderInt(string name, int value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.M(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(AdditionalHeaders, header, false);
     }
 
     protected internal void AddHeaderLong(string name, long value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.a(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(AdditionalHeaders, header, false);
     }
 
@@ -1342,15 +1342,15 @@ namespace CloudStorage {
 
     protected internal void SetHeaderIn(ObjectList2 headers, string name, string value, bool allowDuplicates) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.e(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(headers, header, allowDuplicates);
     }
 
     private void AddHeaderEntry(ObjectList2 headers, QueryParam header, bool allowDuplicates) {
-      if (GetLength(header.x()) == 0) return;
-      int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.x());
-      if (index >= 0) ((QueryParam)headers[index]).e(header.I());
+      if (GetLength(header.GetName()) == 0) return;
+      int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.GetName());
+      if (index >= 0) ((QueryParam)headers[index]).SetValue(header.GetValue());
       else headers.Add(header);
     }
 
@@ -1373,7 +1373,7 @@ namespace CloudStorage {
     protected internal int FindHeaderIndex(ObjectList2 headers, string name) {
       for (int i = 0; i < headers.Count; i++) {
         QueryParam header = (QueryParam)headers[i];
-        if (p(name, header.x()) == 0) {
+        if (p(name, header.GetName()) == 0) {
           return i;
         }
       }
@@ -1395,12 +1395,12 @@ namespace CloudStorage {
 
     protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {
       output.Clear();
-      if (values.U() == 0) return;
-      for (int i = 0; i < values.U(); i++) {
+      if (values.Count() == 0) return;
+      for (int i = 0; i < values.Count(); i++) {
         if (i > 0) {
           output.Append(delimiter);
         }
-        output.Append(values.U(i));
+        output.Append(values.Get(i));
       }
     }
 
@@ -1412,7 +1412,7 @@ namespace CloudStorage {
       if (GetLength(value) == 0) return;
       HeaderParser2 parser = new HeaderParser2(value, delimiter, false);
       parser.M(!keepEmpty);
-      values.Y();
+      values.Clear();
       TextBuffer2 part = new TextBuffer2();
       while (parser.o()) {
         part.Set(parser.e());
@@ -1422,7 +1422,7 @@ namespace CloudStorage {
             continue;
           }
         }
-        if (allowDuplicates || values.v(part.GetText()) < 0) values.b(part.GetText());
+        if (allowDuplicates || values.IndexOf(part.GetText()) < 0) values.Add(part.GetText());
       }
     }
 

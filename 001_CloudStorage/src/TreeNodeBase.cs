@@ -121,8 +121,8 @@ namespace CloudStorage {
 				HeaderWriter.SetNextName(name);
 			}
 			HeaderWriter.BeginArray();
-			for (int i = 0; i < values.x(); i++) {
-				HeaderWriter.WriteValue(values.H(i), valueType);
+			for (int i = 0; i < values.GetCount(); i++) {
+				HeaderWriter.WriteValue(values.Get(i), valueType);
 			}
 			HeaderWriter.EndArray();
 		}
@@ -131,7 +131,7 @@ namespace CloudStorage {
 		{
 			// Returns when the list is empty or when the name is empty or null. A null list with a
 			// non-empty name still reaches values.x().
-			if (!((name != null) && GetLength(name) > 0 && values != null) || values.x() == 0) return;
+			if (!((name != null) && GetLength(name) > 0 && values != null) || values.GetCount() == 0) return;
 			this.WriteArray(name, values, valueType);
 		}
 
@@ -180,12 +180,12 @@ namespace CloudStorage {
 		/// reading the children leaves it as it was even if a read throws.
 		/// </summary>
 		internal void WriteChildValues(StringList values) {
-			values.I();
+			values.Clear();
 			bool savedState = ContentWriter.GetBuildTree();
 			try {
 				ObjectList nodes = ChildNodes();
 				for (int count = this.ChildCount(), i = 0; i < count; i++) {
-					values.q(((JsonTreeNode) nodes[i]).GetText());
+					values.Add(((JsonTreeNode) nodes[i]).GetText());
 				}
 			} finally {
 				ContentWriter.SetBuildTree(savedState);

@@ -109,14 +109,14 @@ namespace CloudStorage {
 			StringBuilder address = new StringBuilder(command);
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
-				query.Add(new NameValuePair(param.x(), param.I()));
-				address.Append(index == 0 && command.IndexOf('?') < 0 ? '?' : '&').Append(Uri.EscapeDataString(param.x()));
-				if (param.I().Length > 0) address.Append('=').Append(Uri.EscapeDataString(param.I()));
+				query.Add(new NameValuePair(param.GetName(), param.GetValue()));
+				address.Append(index == 0 && command.IndexOf('?') < 0 ? '?' : '&').Append(Uri.EscapeDataString(param.GetName()));
+				if (param.GetValue().Length > 0) address.Append('=').Append(Uri.EscapeDataString(param.GetValue()));
 			}
 			AdditionalHeaders.Clear();
 			for (int index = 0; index < RequestHeaders.Count; index++) {
 				QueryParam header = (QueryParam)RequestHeaders[index];
-				headers.Add(new NameValuePair(header.x(), header.I()));
+				headers.Add(new NameValuePair(header.GetName(), header.GetValue()));
 			}
 			TextBuffer2 methodName = new TextBuffer2();
 			WriteHttpMethod(expectedCode, methodName);

@@ -176,12 +176,12 @@ namespace CloudStorage {
 			}
 			target.Append(targetPath);
 			g(sourcePaths, ",", sources, true, false, true);
-			if (sources.x() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
-			for (int i = 0; i < sources.x(); i++) {
-				if (Y("/", sources.H(i), 1) != 0) {
+			if (sources.GetCount() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
+			for (int i = 0; i < sources.GetCount(); i++) {
+				if (Y("/", sources.Get(i), 1) != 0) {
 					rdf.Set("/");
-					rdf.Append(sources.H(i));
-					sources.q(i, rdf.GetText());
+					rdf.Append(sources.Get(i));
+					sources.Insert(i, rdf.GetText());
 				}
 			}
 			T(sources, ",", rdf);
@@ -549,8 +549,8 @@ namespace CloudStorage {
 				TextBuffer name = new TextBuffer();
 				TextBuffer value = new TextBuffer();
 				int i = 0;
-				while (i < pairs.x()) {
-					name.Set(pairs.H(i));
+				while (i < pairs.GetCount()) {
+					name.Set(pairs.Get(i));
 					int separator = name.IndexOf('=');
 					if (separator >= 0 && separator < name.Length() - 1) {
 						if (separator == 0) {

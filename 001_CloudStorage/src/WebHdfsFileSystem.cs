@@ -268,16 +268,16 @@ namespace CloudStorage
 			target.Append(targetFilePath);
 
 			SplitValues(sourceFilePaths, ",", sources, true, false, true);
-			if (sources.U() == 0) {
+			if (sources.Count() == 0) {
 				throw new ApiException(202,
 				                    "Invalid SourceFilePaths value; must contain at least one non-empty path.");
 			}
 
-			for (int index = 0; index < sources.U(); index++) {
-				if (l("/", sources.U(index), 1) != 0) {
+			for (int index = 0; index < sources.Count(); index++) {
+				if (l("/", sources.Get(index), 1) != 0) {
 					ExtraBuffer.Set("/");
-					ExtraBuffer.Append(sources.U(index));
-					sources.e(index, ExtraBuffer.GetText());
+					ExtraBuffer.Append(sources.Get(index));
+					sources.SetItem(index, ExtraBuffer.GetText());
 				}
 			}
 
@@ -749,10 +749,10 @@ namespace CloudStorage
 		private void AddRequestParams(bool skipExisting) {
 			for (int index = 0; index < requestParams.Count; index++) {
 				QueryParam param = (QueryParam)requestParams[index];
-				if (skipExisting && ContainsHeader(AdditionalHeaders, param.x())) {
+				if (skipExisting && ContainsHeader(AdditionalHeaders, param.GetName())) {
 					continue;
 				}
-				AddHeader(param.x(), param.I());
+				AddHeader(param.GetName(), param.GetValue());
 			}
 		}
 
@@ -774,8 +774,8 @@ namespace CloudStorage
 				result.KeepRange(0, queryStart);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
-				for (int index = 0; index < pairs.U(); index++) {
-					name.Set(pairs.U(index));
+				for (int index = 0; index < pairs.Count(); index++) {
+					name.Set(pairs.Get(index));
 					int equals = name.IndexOf('=');
 					if (equals < 0 || equals >= name.Length() - 1) {
 						value.Clear();
@@ -794,9 +794,9 @@ namespace CloudStorage
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				result.Append(index > 0 ? '&' : '?');
-				result.AppendUrlEncoded(param.x());
+				result.AppendUrlEncoded(param.GetName());
 				result.Append('=');
-				result.AppendUrlEncoded(param.I());
+				result.AppendUrlEncoded(param.GetValue());
 			}
 		}
 

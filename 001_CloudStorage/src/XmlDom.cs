@@ -277,7 +277,7 @@ namespace CloudStorage {
 				stream = new FileUploadStream(path);
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.b(ex));
+				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.ErrorMessage(ex));
 			}
 			await U(parser, stream, true);
 		}
@@ -311,7 +311,7 @@ namespace CloudStorage {
 				text = File.ReadAllText(path);
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 303, "Could not read DTD file: " + ApiException.b(ex));
+				throw new ApiException(ex, 303, "Could not read DTD file: " + ApiException.ErrorMessage(ex));
 			}
 			Dictionary<string, List<string[]>> defaults = new Dictionary<string, List<string[]>>();
 			foreach (Match list in AttList.Matches(text)) {

@@ -527,7 +527,7 @@ namespace CloudStorage {
         }
       }
       catch (System.IO.IOException ex) {
-        throw new ApiException(ex, 305, ApiException.b(ex));
+        throw new ApiException(ex, 305, ApiException.ErrorMessage(ex));
       }
     }
     /// <summary>
@@ -560,7 +560,7 @@ namespace CloudStorage {
           if (Root != null) SetXPath("/");
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.b(ex));
+          throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.ErrorMessage(ex));
         }
       }
       finally {

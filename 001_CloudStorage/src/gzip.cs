@@ -457,13 +457,13 @@ namespace CloudStorage
                         if (!(chunk.Length > remaining))
                         {
                             chunks.a(0);
-                            MonotonicClock.g(chunk, 0, buffer, offset, chunk.Length);
+                            MonotonicClock.BlockCopy(chunk, 0, buffer, offset, chunk.Length);
                             total += chunk.Length;
                             offset += chunk.Length;
                         }
                         else
                         {
-                            MonotonicClock.g(chunk, 0, buffer, offset, remaining);
+                            MonotonicClock.BlockCopy(chunk, 0, buffer, offset, remaining);
                             total += remaining;
                             offset += remaining;
                             chunks.v(StringUtil2.U(chunk, remaining, chunk.Length - remaining), 0);

@@ -616,7 +616,7 @@ namespace CloudStorage {
             // Search filters are registered before the parameters already present in the url.
             for (int index = 0; index < searchFilters.Count; index++) {
                 QueryParam param = (QueryParam)searchFilters[index];
-                jR(param.x(), param.I());
+                jR(param.GetName(), param.GetValue());
             }
             // The query string after the '?' is split on '&'. The url is then cut back to its part
             // before '?' and rebuilt below from the collected parameters.
@@ -628,8 +628,8 @@ namespace CloudStorage {
                 TextBuffer2 name = new TextBuffer2();
                 TextBuffer2 value = new TextBuffer2();
                 int partIndex = 0;
-                while (partIndex < parts.U()) {
-                    name.Set(parts.U(partIndex));
+                while (partIndex < parts.Count()) {
+                    name.Set(parts.Get(partIndex));
                     int separator = name.IndexOf('=');
                     // A part with no '=', or whose '=' is its last character, is registered whole
                     // as the name with an empty value. A part beginning with '=' matches neither
@@ -650,9 +650,9 @@ namespace CloudStorage {
             for (int index = 0; index < AdditionalHeaders.Count; index++) {
                 QueryParam param = (QueryParam)AdditionalHeaders[index];
                 output.Append(index > 0 ? '&' : '?');
-                output.AppendUrlEncoded(param.x());
+                output.AppendUrlEncoded(param.GetName());
                 output.Append('=');
-                output.AppendUrlEncoded(param.I());
+                output.AppendUrlEncoded(param.GetValue());
             }
         }
         protected internal override void ResetTransferState() {

@@ -65,7 +65,7 @@ namespace CloudStorage.Tests {
       req.Method = method;
       for (int i = 0; i < headerList.Count; i++) {
         var h = (QueryParam)headerList[i];
-        if (h.x() == "Content-Type") req.ContentType = h.I(); else req.Headers[h.x()] = h.I();
+        if (h.GetName() == "Content-Type") req.ContentType = h.GetValue(); else req.Headers[h.GetName()] = h.GetValue();
       }
       req.Headers["Authorization"] = auth.GetText();
       if (body != null) {

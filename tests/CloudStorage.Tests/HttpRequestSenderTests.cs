@@ -120,7 +120,7 @@ namespace CloudStorage.Tests {
 
         // A redirect is an error until FollowRedirects (here 1, always) lets the client follow it.
         var error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/moved")));
-        Assert.Equal(151, error.U());
+        Assert.Equal(151, error.GetCode());
         Assert.Contains("302 Found", error.Message);
         server.Requests.Take();
         http.SetMaxRedirects(1);
@@ -130,7 +130,7 @@ namespace CloudStorage.Tests {
         Assert.Equal("hello", Encoding.UTF8.GetString(http.GetRawBody()));
 
         error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/missing")));
-        Assert.Equal(151, error.U());
+        Assert.Equal(151, error.GetCode());
         Assert.Contains("404 Not Found", error.Message);
         server.Requests.Take();
 
@@ -149,7 +149,7 @@ namespace CloudStorage.Tests {
         // HTTP/2 is had through TLS (ALPN "h2"); a plain URL is refused.
         http.SetHttpVersion("2.0");
         error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/plain")));
-        Assert.Equal(161, error.U());
+        Assert.Equal(161, error.GetCode());
       }
     }
   }

@@ -83,7 +83,7 @@ namespace CloudStorage.Tests {
         SocketSink untrusted = await Connect(port, "");
         Assert.True(untrusted.Handshake.Task.IsFaulted);
         var error = Assert.IsType<ApiException>(untrusted.Handshake.Task.Exception.InnerException);
-        Assert.Equal(280, error.U());
+        Assert.Equal(280, error.GetCode());
         Assert.Equal("Server certificate validation failed. Connection aborted.", error.Message);
         Assert.Contains(untrusted.Errors, m => m.Contains("800B0109") && m.Contains("not trusted"));
         untrusted.Connection.Close();

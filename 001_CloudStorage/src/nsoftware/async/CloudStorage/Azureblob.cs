@@ -223,8 +223,8 @@ namespace nsoftware.async.CloudStorage {
     private void ReportEventError(global::CloudStorage.ApiException ce) {
       if (jmd != null) {
         AzureblobErrorEventArgs eea = new AzureblobErrorEventArgs();
-        eea._ErrorCode = ce.U();
-        eea._Description = ce.Y();
+        eea._ErrorCode = ce.GetCode();
+        eea._Description = ce.GetMessage();
         jmd(this, eea);
       }
     }

@@ -38,8 +38,8 @@ namespace nsoftware.async.CloudStorage {
 		internal readonly global::CloudStorage.Header item;
 		internal Header(global::CloudStorage.Header item) { this.item = item; }
 		public Header(string field, string value) : this(new global::CloudStorage.Header(field, value)) { }
-		public string Field { get { return item.x(); } }
-		public string Value { get { return item.I(); } }
+		public string Field { get { return item.GetName(); } }
+		public string Value { get { return item.GetValue(); } }
 	}
 
 	public class HeaderList : Collection<Header> {
@@ -52,8 +52,8 @@ namespace nsoftware.async.CloudStorage {
 		internal readonly global::CloudStorage.QueryParam item;
 		internal QueryParam(global::CloudStorage.QueryParam item) { this.item = item; }
 		public QueryParam(string name, string value) : this(new global::CloudStorage.QueryParam(name, value)) { }
-		public string Name { get { return item.x(); } set { item.v(value); } }
-		public string Value { get { return item.I(); } set { item.e(value); } }
+		public string Name { get { return item.GetName(); } set { item.SetName(value); } }
+		public string Value { get { return item.GetValue(); } set { item.SetValue(value); } }
 	}
 
 	public class QueryParamList : Collection<QueryParam> {

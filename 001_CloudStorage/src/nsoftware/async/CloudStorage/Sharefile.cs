@@ -262,8 +262,8 @@ namespace nsoftware.@async.CloudStorage {
 			// underlying object and are not reported to the user.
 			if (nxs != null) {
 				SharefileErrorEventArgs e = new SharefileErrorEventArgs();
-				e._ErrorCode = ce.U();
-				e._Description = ce.Y();
+				e._ErrorCode = ce.GetCode();
+				e._Description = ce.GetMessage();
 				nxs(this, e);
 			}
 		}
