@@ -1803,7 +1803,7 @@ namespace CloudStorage {
 				// fileName is the upload URL and contentType its token: the data (the local file, else the buffered data) is
 				// POSTed there with its SHA-1; with preserveTimestamp the answer (the new file) is read.
 				B2Api c = Owner;
-				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.b();
+				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.GetBytes();
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
 					c.AddRequestHeader("X-Bz-Content-Sha1", RequestSigner.Hex(sha1.ComputeHash(data)));
 				c.SetUploadUrl(contentType);
@@ -1852,7 +1852,7 @@ namespace CloudStorage {
 				B2Api c = Owner;
 				string sha1Hex;
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
-					sha1Hex = RequestSigner.Hex(sha1.ComputeHash(Options.T(), 0, Options.r()));
+					sha1Hex = RequestSigner.Hex(sha1.ComputeHash(Options.GetBuffer(), 0, Options.GetLength()));
 				for (int attempt = 1; ; attempt++) {
 					try {
 						await c.WriteBytesAsync(Options, sha1Hex);

@@ -18,13 +18,13 @@ namespace CloudStorage
             await UploadPartAsync(
                 resumableUploadHash.GetText(),
                 2,
-                Options.b(),
-                Options.r(),
+                Options.GetBytes(),
+                Options.GetLength(),
                 true
             );
             // Reached only when the upload did not throw, so a failed part keeps its start offset
             // and part number and is sent again under the same number.
-            StartByte = StartByte + Options.r();
+            StartByte = StartByte + Options.GetLength();
             resumablePartNumber = resumablePartNumber + 1;
         }
 

@@ -107,7 +107,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		uploadAuthToken.Clear();
 		auxiliaryValue.Clear();
 		auxiliaryValue2.Clear();
-		bufferedData.l();
+		bufferedData.Reset();
 		fileName.Clear();
 		partList.Clear();
 		responseBody.Clear();
@@ -165,10 +165,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		uploadAuthToken.Set(value);
 	}
 	public byte[] GetBufferedData() {
-		return bufferedData.b();
+		return bufferedData.GetBytes();
 	}
 	public void SetBufferedData(byte[] value) {
-		bufferedData.I(value);
+		bufferedData.Load(value);
 	}
 	public String GetFileName() {
 		return fileName.GetText();

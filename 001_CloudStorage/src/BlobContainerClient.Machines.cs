@@ -205,7 +205,7 @@ namespace CloudStorage {
             // With a source buffer the block body is sent as a chunk; without one a bodiless
             // request is issued instead.
             if (source != null) {
-              if (Suspend(owner.SendChunkAsync(requestContext.GetText(), 5, source.b(), source.r(), false), 0)) return;
+              if (Suspend(owner.SendChunkAsync(requestContext.GetText(), 5, source.GetBytes(), source.GetLength(), false), 0)) return;
             } else {
               if (Suspend(owner.D(requestContext.GetText(), false), 1)) return;
             }
@@ -311,7 +311,7 @@ namespace CloudStorage {
               // When CanSkipUploadAsync reports true the data is sent as a chunk; otherwise an
               // empty command is sent with the length recorded first.
               if (hasContent) {
-                if (Suspend(owner.SendChunkAsync(blobName, 5, owner.cls.b(), owner.cls.r(), false), 2)) {
+                if (Suspend(owner.SendChunkAsync(blobName, 5, owner.cls.GetBytes(), owner.cls.GetLength(), false), 2)) {
                   suspended = true;
                   return;
                 }
@@ -530,7 +530,7 @@ namespace CloudStorage {
               }
             }
             TakeResult();
-            ((TransferBase)owner).StartByte = (((TransferBase)owner).StartByte + source.r());
+            ((TransferBase)owner).StartByte = (((TransferBase)owner).StartByte + source.GetLength());
             requestContext = null;
           } finally {
             if (!suspended) {

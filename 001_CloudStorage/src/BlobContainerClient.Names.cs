@@ -313,7 +313,7 @@ namespace CloudStorage {
       BuildBlobUri(blobPath.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      contentBytes.l();
+      contentBytes.Reset();
       BeginTransfer(true);
       try {
         await ((TransferBase)this).SendRequestAsync2(uri.GetText(), 1, "", false);

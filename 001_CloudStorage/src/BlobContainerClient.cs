@@ -95,7 +95,7 @@ namespace CloudStorage {
       accountHost.Clear();
       apiVersion.Set("2019-12-12");
       this.blobs.Clear();
-      contentBytes.l();
+      contentBytes.Reset();
       contentType.Clear();
       contentEncoding.Clear();
       blockList.Clear();
@@ -156,10 +156,10 @@ namespace CloudStorage {
       return this.blobs;
     }
     public byte[] GetContentBytes() {
-      return contentBytes.b();
+      return contentBytes.GetBytes();
     }
     public void SetContentBytes(byte[] value) {
-      contentBytes.I(value);
+      contentBytes.Load(value);
     }
     public string GetContentType() {
       return contentType.GetText();

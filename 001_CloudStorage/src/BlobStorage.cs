@@ -90,7 +90,7 @@ namespace CloudStorage {
 			account.Clear ();
 			apiVersion.Set ("2019-12-12");
 			blobs.Clear ();
-			blobData.q ();
+			blobData.Clear ();
 			delimiter.Clear ();
 			blobMarker.Clear ();
 			blocks.Clear ();
@@ -161,11 +161,11 @@ namespace CloudStorage {
 		}
 
 		public byte[] GetBlobData () {
-			return blobData.v ();
+			return blobData.ToArray ();
 		}
 
 		public void SetBlobData (byte[] value) {
-			blobData.C (value);
+			blobData.Set (value);
 		}
 
 		public string GetDelimiter () {
@@ -1865,7 +1865,7 @@ namespace CloudStorage {
 			Jm ("blockid", encodedId.GetText ());
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (data != null) {
-				SendRequestBody (url.GetText (), 5, data.v (), data.l (), false);
+				SendRequestBody (url.GetText (), 5, data.ToArray (), data.Length (), false);
 			} else {
 				UploadData (url.GetText (), false);
 			}
@@ -1899,7 +1899,7 @@ namespace CloudStorage {
 			try {
 				eS (dataSize);
 				if (sendBuffer) {
-					SendRequestBody (url, 5, blobData.v (), blobData.l (), false);
+					SendRequestBody (url, 5, blobData.ToArray (), blobData.Length (), false);
 				} else {
 					// For a file-backed body the signer is given the real size, since no array
 					// length is available here.
@@ -1982,7 +1982,7 @@ namespace CloudStorage {
 				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
-				transferOffset += buffer.l ();
+				transferOffset += buffer.Length ();
 			} finally {
 				// Restored in finally, so a failed PutBlock does not leave the caller's
 				// AutoAddBlocks or EncodeBlockIds settings changed.

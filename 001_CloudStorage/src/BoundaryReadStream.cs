@@ -466,7 +466,7 @@ namespace CloudStorage
 				// Loops until a negative result, either -1 at end or -2 at the delimiter.
 				while ((size = await ReadBlockAsync(chunk)) >= 0)
 				{
-					ms.C(chunk, 0, size);
+					ms.Append(chunk, 0, size);
 				}
 			}
 			catch (IOException ioe)
@@ -474,7 +474,7 @@ namespace CloudStorage
 				throw new ApiException(ioe);
 			}
 
-			return decoder.Y(ms.M());
+			return decoder.Y(ms.ToArray());
 		}
 
 		/// <summary>
@@ -491,7 +491,7 @@ namespace CloudStorage
 				int size;
 				while ((size = await ReadBlockAsync(chunk)) >= 0)
 				{
-					ms.C(chunk, 0, size);
+					ms.Append(chunk, 0, size);
 				}
 			}
 			catch (IOException ioe)
@@ -499,7 +499,7 @@ namespace CloudStorage
 				throw new ApiException(ioe);
 			}
 
-			return ms.M();
+			return ms.ToArray();
 		}
 
 		/// <summary>

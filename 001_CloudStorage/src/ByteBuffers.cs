@@ -44,27 +44,19 @@ namespace CloudStorage {
 	internal sealed class ByteBuffer2 : ByteArrayBuilder {
 		public ByteBuffer2() { }
 
-		public byte[] b() { return Copy(); }
 		public byte[] GetBytes() { return Copy(); }
 		/// <summary>The buffer's own array (valid up to GetLength()).</summary>
 		public byte[] GetBuffer() { return data; }
-		public byte[] T() { return data; }
-		public int r() { return count; }
 		public int GetLength() { return count; }
 		public int Size() { return count; }
 		/// <summary>The bytes from offset on.</summary>
-		public byte[] Y(int offset) { return CopyFrom(offset); }
-		public void C(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
-		public void v(string text) { count = 0; C(text); }
-		public void I(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
-		public void Load(byte[] bytes) { I(bytes); }
-		public void p(byte[] bytes, int length) { SetBytes(bytes, length); }
-		public void J(byte[] bytes, int length) { Append(bytes, 0, length); }
+		public void Append(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
+		public void SetText(string text) { count = 0; Append(text); }
+		public void Load(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
+		public void Append(byte[] bytes, int length) { Append(bytes, 0, length); }
 		public void T(byte b) { AppendByte(b); }
 		/// <summary>Makes the buffer length bytes long (zeroed), to be filled in place through T().</summary>
-		public void M(int length) { count = 0; Ensure(length); Array.Clear(data, 0, length); count = length; }
-		public void n(int length) { RemoveStart(length); }
-		public void l() { count = 0; }
+		public void SetZeroed(int length) { count = 0; Ensure(length); Array.Clear(data, 0, length); count = length; }
 		public void Reset() { count = 0; }
 	}
 
@@ -100,38 +92,28 @@ namespace CloudStorage {
 		public override void WriteByte(byte value) { AppendByte(value); }
 		public override long Length { get { return count; } }
 
-		public void C(byte[] bytes, int offset, int length) { Append(bytes, offset, length); }
 		public ByteBuffer3 p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); return this; }
 		public ByteBuffer3 J(byte[] bytes) { Append(bytes); return this; }
 		public ByteBuffer3 l(byte[] bytes) { Append(bytes); return this; }
 		public void Reset() { count = 0; }
 		/// <summary>Makes room for at least capacity bytes.</summary>
-		public void e(int capacity) { Ensure(capacity); }
-		public void dj(byte b) { AppendByte(b); }
-		public void n(byte b) { AppendByte(b); }
-		public void S(byte b) { AppendByte(b); }
-		public void S(int b) { AppendByte((byte)b); }
-		public int H() { return count; }
-		public byte Z(int index) { return data[index]; }
-		public byte[] C() { return Copy(); }
-		public byte[] M() { return Copy(); }
-		public byte[] r() { return Copy(); }
+		public void EnsureCapacity(int capacity) { Ensure(capacity); }
+		public void AppendLowByte(int b) { AppendByte((byte)b); }
+		public int GetCount() { return count; }
+		public byte GetByteAt(int index) { return data[index]; }
 		public byte[] ToArray() { return Copy(); }
-		public byte[] ev(int offset) { return CopyFrom(offset); }
+		public byte[] ToArrayFrom(int offset) { return CopyFrom(offset); }
 		/// <summary>The bytes as chars one for one.</summary>
-		public string K() { return TextFormat.Raw(data, 0, count); }
-		public void I() { count = 0; }
-		public void x() { count = 0; }
-		public void p() { count = 0; }
+		public string ToRawString() { return TextFormat.Raw(data, 0, count); }
 
 		/// <summary>True when data starts with prefix.</summary>
-		public static bool C(byte[] data, byte[] prefix) {
+		public static bool StartsWith(byte[] data, byte[] prefix) {
 			if (data == null || prefix == null || data.Length < prefix.Length) return false;
 			for (int i = 0; i < prefix.Length; i++) if (data[i] != prefix[i]) return false;
 			return true;
 		}
 		/// <summary>The first index of pattern in data, or -1.</summary>
-		public static int e(byte[] data, byte[] pattern) {
+		public static int IndexOf(byte[] data, byte[] pattern) {
 			if (data == null || pattern == null) return -1;
 			for (int i = 0; i + pattern.Length <= data.Length; i++) {
 				int k = 0;
@@ -140,7 +122,7 @@ namespace CloudStorage {
 			}
 			return -1;
 		}
-		public static bool S(byte[] a, byte[] b) {
+		public static bool BytesEqual(byte[] a, byte[] b) {
 			if (a == null || b == null) return a == b;
 			if (a.Length != b.Length) return false;
 			for (int i = 0; i < a.Length; i++) if (a[i] != b[i]) return false;
@@ -154,16 +136,12 @@ namespace CloudStorage {
 
 		public void Append(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
 		public void AppendNumber(long value) { Append(value.ToString()); }
-		public void C(byte[] bytes) { Set(bytes); }
 		public void Set(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
 		public void SetData(byte[] bytes) { Set(bytes); }
 		public void SetText(string text) { count = 0; Append(text); }
 		public void Clear() { count = 0; }
-		public void q() { count = 0; }
 		public int Length() { return count; }
-		public int l() { return count; }
 		public byte[] ToArray() { return Copy(); }
 		public byte[] GetData() { return Copy(); }
-		public byte[] v() { return Copy(); }
 	}
 }

@@ -1024,7 +1024,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// PEM PKCS#7 input is unpacked to its certificate before the import into the current
 		// store.
-		if (ByteBuffer3.C(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
+		if (ByteBuffer3.StartsWith(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
 			LogInfo("Decoding signed CSR from PKCS#7 format.");
 
 			Pkcs7CertStore store7 = new Pkcs7CertStore();
@@ -1082,7 +1082,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	private string GetNullTerminatedString(byte[] buffer) {
 		// The string stops at the first zero byte in the buffer.
-		int length = ByteBuffer3.e(buffer, new byte[1]);
+		int length = ByteBuffer3.IndexOf(buffer, new byte[1]);
 		return StringUtil2.Y(buffer, 0, length);
 	}
 
@@ -1345,7 +1345,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								} catch {
 								}
 
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(cert.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.U())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1394,7 +1394,7 @@ internal sealed class CertificateManager: CharsetHolder {
 						try {
 							try {
 								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(root.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(root.pj(), trusted.U())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
 									errorStatus &= ~32;

@@ -428,17 +428,17 @@ namespace CloudStorage {
 			private readonly ByteBuffer3 data = new ByteBuffer3();
 
 			public void Add(byte[] bytes) { data.J(bytes); }
-			public void Append(byte[] bytes, int offset, int count) { data.C(bytes, offset, count); }
-			public int GetLength() { return data.H(); }
-			public byte ByteAt(int index) { return data.Z(index); }
-			public byte[] ToArray(int offset, int count) { return StringUtil2.CopyOf(data.M(), offset, count); }
+			public void Append(byte[] bytes, int offset, int count) { data.Append(bytes, offset, count); }
+			public int GetLength() { return data.GetCount(); }
+			public byte ByteAt(int index) { return data.GetByteAt(index); }
+			public byte[] ToArray(int offset, int count) { return StringUtil2.CopyOf(data.ToArray(), offset, count); }
 			/// <summary>The collected bytes as text (one char a byte), without a trailing CR.</summary>
 			public string ReadText() {
-				string text = data.K();
+				string text = data.ToRawString();
 				return text.EndsWith("\r", StringComparison.Ordinal) ? text.Substring(0, text.Length - 1) : text;
 			}
-			public void Clear() { data.x(); }
-			public void Reset() { data.x(); }
+			public void Clear() { data.Reset(); }
+			public void Reset() { data.Reset(); }
 		}
 
 		/// <summary>Posts connection events that arrive on another synchronization context to the one that connected.</summary>

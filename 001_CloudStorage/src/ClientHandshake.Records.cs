@@ -195,7 +195,7 @@ namespace CloudStorage {
 					}
 				}
 			}
-			return result.M();
+			return result.ToArray();
 		}
 
 		internal static string GetHashName(int scheme) {

@@ -47,7 +47,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     delimiter.Clear();
     downloadAuthToken.Clear();
     downloadUrl.Clear();
-    requestBody.q();
+    requestBody.Clear();
     this.fileListToken.Clear();
     files.Clear();
     this.ifRevision.Clear();
@@ -135,11 +135,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public byte[] GetRequestBody() 
   {
-    return requestBody.v();
+    return requestBody.ToArray();
   }
   public void SetRequestBody(byte[] value) 
   {
-    requestBody.C(value);
+    requestBody.Set(value);
   }
 
 
@@ -1805,7 +1805,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       bool hasBody = eh(sourcePath.GetText());
       if (hasBody)
       {
-        SendRequestBody(uploadUrl, 2, requestBody.v(), requestBody.l(), true);
+        SendRequestBody(uploadUrl, 2, requestBody.ToArray(), requestBody.Length(), true);
       }
       else 
       {
@@ -1865,11 +1865,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     base.Nj(this.partUploadAuthToken.GetText());
     base.S("X-Bz-Part-Number", nextPartNumber);
     this.q("X-Bz-Content-Sha1", sha1);
-    SendRequestBody(partUploadUrl.GetText(), 2, part.v(), part.l(), true);
+    SendRequestBody(partUploadUrl.GetText(), 2, part.ToArray(), part.Length(), true);
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
     // finishing.
-    transferOffset += part.l();
+    transferOffset += part.Length();
     // The part number advances only after a send that did not throw, so a failed part is resent
     // under the same number.
     nextPartNumber++;

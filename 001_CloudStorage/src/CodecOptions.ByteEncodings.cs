@@ -372,10 +372,10 @@ namespace CloudStorage {
 				if (read == -1)
 					break;
 				ReportProgress();
-				collected.C(chunk, 0, read);
+				collected.Append(chunk, 0, read);
 			}
 			// The whole input is held in memory before decoding.
-			string text = StringUtil2.VY(collected.M());
+			string text = StringUtil2.VY(collected.ToArray());
 			for (int index = 0; index < text.Length; index++) {
 				char ch = text[index];
 				int value = ch;
@@ -407,10 +407,10 @@ namespace CloudStorage {
 				if (read == -1)
 					break;
 				ReportProgress();
-				collected.C(chunk, 0, read);
+				collected.Append(chunk, 0, read);
 			}
 			// The whole input is held in memory before conversion.
-			OutputStream.Write(StringUtil2.mS(StringUtil2.Vb(collected.M()), "ISO-2022-JP"));
+			OutputStream.Write(StringUtil2.mS(StringUtil2.Vb(collected.ToArray()), "ISO-2022-JP"));
 		}
 
 		internal async Task WriteIso2022JpTextAsync() {
@@ -426,9 +426,9 @@ namespace CloudStorage {
 				if (read == -1)
 					break;
 				ReportProgress();
-				collected.C(chunk, 0, read);
+				collected.Append(chunk, 0, read);
 			}
-			OutputStream.Write(StringUtil2.Vo(StringUtil2.mX(collected.M(), "ISO-2022-JP")));
+			OutputStream.Write(StringUtil2.Vo(StringUtil2.mX(collected.ToArray(), "ISO-2022-JP")));
 		}
 
 		internal async Task WriteIso2022JpBytesAsync() {

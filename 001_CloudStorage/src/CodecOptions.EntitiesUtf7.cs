@@ -15,10 +15,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
         while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = StringUtil2.VY(received.M());
+        string text = StringUtil2.VY(received.ToArray());
         TextBuilder result = new TextBuilder();
         TextBuilder entity = new TextBuilder();
         bool inEntity = false;
@@ -86,10 +86,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
         while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         if (!(text is null))
         {
             TextBuilder result = new TextBuilder(text.Length);
@@ -166,10 +166,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
         while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         string converted;
         if (text != null)
         {
@@ -188,10 +188,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
         while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         string converted;
         if (text != null)
         {
@@ -239,13 +239,13 @@ internal sealed partial class CodecOptions : IConnectionSettings
             if (!inBase64 && current == markers[0])
             {
                 inBase64 = true;
-                encoded.x();
+                encoded.Reset();
             } else if (inBase64 && current == markers[1])
             {
                 inBase64 = false;
                 // A marker followed at once by the closer, such as "+-" or "&-", stands for the
                 // marker character itself rather than an empty run.
-                if (encoded.H() == 0)
+                if (encoded.GetCount() == 0)
                 {
                     if (toOutput)
                         this.c.WriteLowByte(markers[0]);
@@ -255,12 +255,12 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     // Base64 pads the run with 61 '=' to a multiple of four. For example, "AGE"
                     // gets one '=' and becomes "AGE=".
-                    while (encoded.H() % 4 != 0)
-                        encoded.S(61);
-                    BufferInputStream source = new BufferInputStream(encoded.M());
-                    units.p();
+                    while (encoded.GetCount() % 4 != 0)
+                        encoded.AppendLowByte(61);
+                    BufferInputStream source = new BufferInputStream(encoded.ToArray());
+                    units.Reset();
                     await this.AA(source, units, false);
-                    byte[] bytes = units.r();
+                    byte[] bytes = units.ToArray();
                     TextBuilder text = new TextBuilder();
                     int index = 0;
                     // The decoded bytes are big-endian UTF-16 units, so each pair makes one char.
@@ -289,7 +289,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     // mapped back before base64 decoding.
                     if (this.gxf && current == 44)
                         current = 47;
-                    encoded.S(current);
+                    encoded.AppendByte(current);
                 }
             }
         }
@@ -321,17 +321,17 @@ internal sealed partial class CodecOptions : IConnectionSettings
             while ((count = await this.j.ReadAsync(chunk)) != -1)
             {
                 this.Lr();
-                received.C(chunk, 0, count);
+                received.Append(chunk, 0, count);
             }
 
-            text = this.awn.Y(received.M());
+            text = this.awn.Y(received.ToArray());
             toOutput = true;
             chunk = null;
         }
 
         if (text is null)
         {
-            return result.K();
+            return result.ToRawString();
         }
 
         byte[] markers = new byte[] { 43, 45 };
@@ -391,7 +391,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                         target.J(run);
                         target = null;
                         run = null;
-                        result.S(pair[1]);
+                        result.AppendByte(pair[1]);
                     }
                 } else
                 {
@@ -415,7 +415,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     target.J(run);
                     target = null;
                     run = null;
-                    result.S(pair[1]);
+                    result.AppendByte(pair[1]);
                 }
             } else if (pair[1] == ' ' || pair[1] == '\t' || pair[1] == '\r' || pair[1] == '\n')
             {
@@ -434,7 +434,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     target.J(run);
                     target = null;
                     run = null;
-                    result.S(pair[1]);
+                    result.AppendByte(pair[1]);
                 }
             } else
             {
@@ -460,7 +460,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             run = null;
         }
 
-        string encodedText = result.K();
+        string encodedText = result.ToRawString();
 
         received = null;
         result = null;
@@ -478,14 +478,14 @@ internal sealed partial class CodecOptions : IConnectionSettings
     /// </summary>
     private async Task<byte[]> EncodeShiftedRun(ByteBuffer3 pending, byte[] markers)
     {
-        if (!(pending is null) && pending.H() > 0)
+        if (!(pending is null) && pending.GetCount() > 0)
         {
-            BufferInputStream source = new BufferInputStream(pending.M());
+            BufferInputStream source = new BufferInputStream(pending.ToArray());
             ByteBuffer3 encoded = new ByteBuffer3();
-            encoded.dj(markers[0]);
+            encoded.AppendByte(markers[0]);
             await this.l(source, encoded, false, false, false);
-            encoded.dj(markers[1]);
-            byte[] bytes = encoded.r();
+            encoded.AppendByte(markers[1]);
+            byte[] bytes = encoded.ToArray();
             if (this.gxf)
             {
                 int index;
@@ -498,7 +498,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 }
             }
 
-            pending.x();
+            pending.Reset();
             return bytes;
         }
 

@@ -40,9 +40,9 @@ namespace CloudStorage {
             int read;
             while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = StringUtil2.VY(input.M());
+            string text = StringUtil2.VY(input.ToArray());
             // holds the decoded text
             TextBuilder decoded = new TextBuilder();
             TextBuilder entity = new TextBuilder();
@@ -106,9 +106,9 @@ namespace CloudStorage {
             int read;
             while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             TextBuilder encoded = new TextBuilder(text.Length);
             for (int i = 0; i < text.Length; i++) {
@@ -215,9 +215,9 @@ namespace CloudStorage {
             int read;
             while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             string encoded = PunycodeEncode(text);
             OutputStream.Write(EncodingHelpers.o(encoded));
@@ -247,9 +247,9 @@ namespace CloudStorage {
             int read;
             while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             string decoded = PunycodeDecode(text);
             OutputStream.Write(EncodingHelpers.o(decoded));
@@ -457,19 +457,19 @@ namespace CloudStorage {
                 if (!inBase64 && value == shift[0]) {
                     // start decode session
                     inBase64 = true;
-                    encoded.x();
+                    encoded.Reset();
                 } else if (inBase64 && value == shift[1]) {
                     // end decode session
                     inBase64 = false;
-                    if (encoded.H() == 0) {
+                    if (encoded.GetCount() == 0) {
                         // was + - char 
                         if (fromStream) OutputStream.WriteLowByte(shift[0]); else result.Append((char)(shift[0] & 0xff));
                     } else {
                         // try add missing =:s
-                        while (encoded.H() % 4 != 0) {
-                            encoded.S(61);
+                        while (encoded.GetCount() % 4 != 0) {
+                            encoded.AppendLowByte(61);
                         }
-                        ByteArraySource base64Source = new ByteArraySource(encoded.M());
+                        ByteArraySource base64Source = new ByteArraySource(encoded.ToArray());
                         decodedTarget.p();
                         this.DecodeBase64Core(base64Source, decodedTarget, false);
                         byte[] bytes = decodedTarget.r();
@@ -485,7 +485,7 @@ namespace CloudStorage {
                 } else {
                     // decoding session, convert , to /
                     if (isModifiedUtf7 && value == 44) value = 47;
-                    encoded.S(value);
+                    encoded.AppendByte(value);
                 }
             }
         }
@@ -527,12 +527,12 @@ namespace CloudStorage {
                 int read;
                 while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                     ReportProgress();
-                    input.C(chunk, 0, read);
+                    input.Append(chunk, 0, read);
                 }
-                text = EncodingHelpers.Y(input.M());
+                text = EncodingHelpers.Y(input.ToArray());
                 fromStream = true;
             }
-            if ((object)text == null) return output.K(); else {
+            if ((object)text == null) return output.ToRawString(); else {
                 // shift-in and shift-out characters
                 byte[] shift = new byte[] { 43, 45 };
                 if (isModifiedUtf7) shift[0] = 38;
@@ -566,7 +566,7 @@ namespace CloudStorage {
                             OutputStream.WriteLowByte(pair[1]);
                         } else {
                             output.J(this.Utf7FlushBits(pending, shift));
-                            output.S((ushort)(pair[1] & 0xff));
+                            output.AppendLowByte((ushort)(pair[1] & 0xff));
                         }
                     } else {
                         pending.J(pair);
@@ -577,7 +577,7 @@ namespace CloudStorage {
                 } else {
                     output.J(this.Utf7FlushBits(pending, shift));
                 }
-                return output.K();
+                return output.ToRawString();
             }
         }
 
@@ -602,8 +602,8 @@ namespace CloudStorage {
         /// </summary><param name="pending">The buffered bytes.</param><param name="shift">The shift characters.</param>
         /// <returns>System.Byte[].</returns>
         private byte[] Utf7FlushBits(ByteBuffer3 pending, byte[] shift) {
-            if (pending == null || !(pending.H() > 0)) return CharsetHolder.awa; else {
-                ByteArraySource source = new ByteArraySource(pending.M());
+            if (pending == null || !(pending.GetCount() > 0)) return CharsetHolder.awa; else {
+                ByteArraySource source = new ByteArraySource(pending.ToArray());
                 ByteArrayTarget target = new ByteArrayTarget();
                 target.WriteLowByte(shift[0]);
                 this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
@@ -615,7 +615,7 @@ namespace CloudStorage {
                         if (encoded[i] == 47) encoded[i] = 44;
                     }
                 }
-                pending.x();
+                pending.Reset();
                 return encoded;
             }
         }

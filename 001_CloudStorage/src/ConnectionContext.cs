@@ -83,21 +83,21 @@ namespace CloudStorage {
 		public async Task M() {
 			if (!requestEnded) await U(CharsetHolder.awa, 0, 0, true);
 			headerBlock.Clear();
-			inbound.x();
+			inbound.Reset();
 		}
 
 		/// <summary>Bytes received on the connection: every complete frame in them is handled.</summary>
 		public async Task H(byte[] data, int count, bool isLine) {
 			inbound.Append(data, 0, count);
-			while (inbound.H() >= 9) {
-				byte[] all = inbound.M();
+			while (inbound.GetCount() >= 9) {
+				byte[] all = inbound.ToArray();
 				int length = (all[0] << 16) | (all[1] << 8) | all[2];
 				if (all.Length < 9 + length) return;
 				byte[] frameBytes = new byte[9 + length];
 				Buffer.BlockCopy(all, 0, frameBytes, 0, frameBytes.Length);
 				byte[] rest = new byte[all.Length - frameBytes.Length];
 				Buffer.BlockCopy(all, frameBytes.Length, rest, 0, rest.Length);
-				inbound.x();
+				inbound.Reset();
 				inbound.Append(rest);
 				await HandleFrameAsync(frameBytes);
 			}

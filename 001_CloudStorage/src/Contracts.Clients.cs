@@ -41,7 +41,7 @@ namespace CloudStorage {
 		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
 		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
 		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
-			chunk.I(tb());
+			chunk.Load(tb());
 			return Task.FromResult(0);
 		}
 		public virtual new string dy() { return base.dy(); }
@@ -114,7 +114,7 @@ namespace CloudStorage {
 			LF(body);
 			await SendWithRetryAsync(method, retry);
 		}
-		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.b(), chunk.r(), true); }
+		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.GetBytes(), chunk.GetLength(), true); }
 
 		// Shared helpers that the clients call.
 		public new void @in(string value) { base.@in(value); }

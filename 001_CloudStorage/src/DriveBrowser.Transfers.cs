@@ -157,12 +157,12 @@ namespace CloudStorage {
             bool isFinal = await CanSkipUploadAsync(SessionUrl);
             // The range request is skipped only when CanSkipUploadAsync returns true and eok holds
             // no bytes.
-            if (!isFinal || eok.r() != 0) {
+            if (!isFinal || eok.GetLength() != 0) {
                 try {
                     BeginNestedProgress(ChunkStart);
                     eow = eox = eov = true;
                     if (isFinal)
-                        await SendChunkAsync(eol.GetText(), 5, eok.b(), eok.r(), true);
+                        await SendChunkAsync(eol.GetText(), 5, eok.GetBytes(), eok.GetLength(), true);
                     else
                         await SendCommandAsync(eol.GetText(), 5, "");
                 }
@@ -174,8 +174,8 @@ namespace CloudStorage {
 
         async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
             eow = eox = eov = true;
-            q(StartByte, StartByte + Chunk.r() - 1, TargetOffset);
-            await SendChunkAsync(eol.GetText(), 5, Chunk.b(), Chunk.r(), true);
+            q(StartByte, StartByte + Chunk.GetLength() - 1, TargetOffset);
+            await SendChunkAsync(eol.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
             // StartByte advances only after the chunk has been sent, so a failed send leaves the
             // resume point unchanged.
             StartByte = TargetOffset;

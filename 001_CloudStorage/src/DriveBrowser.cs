@@ -87,7 +87,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       remoteIdValue.Clear();
       remotePathValue.Clear();
       resources.Clear();
-      chunkBuffer.l();
+      chunkBuffer.Reset();
       uploadNameValue.Clear();
       contentTypeValue.Clear();
       contentLanguageValue.Clear();
@@ -318,12 +318,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public byte[] GetChunkData()
   {
-      return chunkBuffer.b();
+      return chunkBuffer.GetBytes();
   }
   
   public void SetChunkData(byte[] value)
   {
-      chunkBuffer.I(value);
+      chunkBuffer.Load(value);
   }
   
   public string GetUploadName()

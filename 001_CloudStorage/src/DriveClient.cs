@@ -164,7 +164,7 @@ namespace CloudStorage
 			this.clientSecret.Clear();
 			this.queryParameters.Clear();
 			this.fileList.Clear();
-			this.fileContent.l();
+			this.fileContent.Reset();
 			this.folderId.Clear();
 			// "default" selects the branch in ApplyDefaultFields that uses the caller's field
 			// list. Any other text here replaces that list.
@@ -365,12 +365,12 @@ namespace CloudStorage
 
 		public byte[] GetFileContent()
 		{
-			return fileContent.b();
+			return fileContent.GetBytes();
 		}
 
 		public void SetFileContent(byte[] value)
 		{
-			fileContent.I(value);
+			fileContent.Load(value);
 		}
 
 		public string GetFolderId()

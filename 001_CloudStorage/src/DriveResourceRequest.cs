@@ -83,7 +83,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     remoteId.Clear();
     remotePath.Clear();
     resources.Clear();
-    uploadBuffer.q();
+    uploadBuffer.Clear();
     parentId.Clear();
     resumeUrl.Clear();
     searchLink.Clear();
@@ -251,11 +251,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public byte[] GetUploadBuffer() {
-    return this.uploadBuffer.v();
+    return this.uploadBuffer.ToArray();
   }
 
   public void SetUploadBuffer(byte[] data) {
-    this.uploadBuffer.C(data);
+    this.uploadBuffer.Set(data);
   }
 
   public string GetParentId() {
@@ -1306,11 +1306,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // for 10 bytes.
     SetContentRange(0L, length - 1L, length);
     bool fromBuffer = eh(tempPath);
-    if (fromBuffer && uploadBuffer.l() == 0) return;
+    if (fromBuffer && uploadBuffer.Length() == 0) return;
     try {
       eS(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
-      if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
+      if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.ToArray(), uploadBuffer.Length(), true);
       else SendTextRequest(resumeUrl.GetText(), 5, "");
     } finally {
       mH();
@@ -1322,8 +1322,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // Each fragment covers bytes from rct to rct plus its length minus one. After sending, rct
     // moves to the running total. A 202 response means more data is expected, so the server's
     // expected range replaces rct.
-    SetContentRange(transferOffset, this.transferOffset + fragment.l() - 1L, total);
-    SendRequestBody(resumeUrl.GetText(), 5, fragment.v(), fragment.l(), true);
+    SetContentRange(transferOffset, this.transferOffset + fragment.Length() - 1L, total);
+    SendRequestBody(resumeUrl.GetText(), 5, fragment.ToArray(), fragment.Length(), true);
     transferOffset = total;
     TextBuffer status = new TextBuffer();
     status.Set(iz());

@@ -95,7 +95,7 @@ namespace CloudStorage {
       changeMarker.Clear();
       requestHeaders.Clear();
       resources.Clear();
-      uploadContent.q();
+      uploadContent.Clear();
       folderCursor.Clear();
       fileCategories.Clear();
       fileExtensions.Clear();
@@ -224,11 +224,11 @@ namespace CloudStorage {
     }
 
     public byte[] ResetContentWriter() {
-      return uploadContent.v();
+      return uploadContent.ToArray();
     }
 
     public void SetUploadContent(byte[] value) {
-      uploadContent.C(value);
+      uploadContent.Set(value);
     }
 
     public string GetFolderCursor() {
@@ -1422,7 +1422,7 @@ namespace CloudStorage {
         eS(length);
         var sendContent = eh(file);
         if (sendContent) {
-          SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.v(), uploadContent.l(), true);
+          SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.ToArray(), uploadContent.Length(), true);
         }
         else {
           SendTextRequest("https://content.dropboxapi.com/2/files/upload", 2, "");
@@ -1443,7 +1443,7 @@ namespace CloudStorage {
         args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), transferOffset);
         Jm("arg", args.GetText());
       }
-      SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
+      SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.ToArray(), chunk.Length(), starting);
       if (starting) {
         if (!PathExists("/json/session_id")) throw new ServiceException(600, "Failed to create upload session.");
 
@@ -1451,7 +1451,7 @@ namespace CloudStorage {
       }
       // The offset advances by the chunk length. For example, after chunks of 4096 and 4096 bytes
       // starting at 0, the next append is sent at offset 8192.
-      transferOffset += chunk.l();
+      transferOffset += chunk.Length();
     }
 
     private void BuildUrl(string url, TextBuffer result) {

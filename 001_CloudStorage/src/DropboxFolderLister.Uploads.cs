@@ -18,7 +18,7 @@ namespace CloudStorage
 				if (await CanSkipUploadAsync(filePath)) {
 					// The 2 passed here and below is the same value used for the session
 					// endpoints, so every upload path goes through one request shape.
-					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, content.b(), content.r(), true);
+					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, content.GetBytes(), content.GetLength(), true);
 				} else {
 					await SendCommandAsync("https://content.dropboxapi.com/2/files/upload", 2, "");
 				}
@@ -46,7 +46,7 @@ namespace CloudStorage
 				}
 			}
 			// Only the starting request passes true for isLast; appended chunks pass false.
-			await SendChunkAsync((isNewSession ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2"), 2, chunk.b(), chunk.r(), isNewSession);
+			await SendChunkAsync((isNewSession ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2"), 2, chunk.GetBytes(), chunk.GetLength(), isNewSession);
 			if (isNewSession) {
 				bool hasSessionId = await l("/json/session_id");
 				if (!(hasSessionId)) {
@@ -59,7 +59,7 @@ namespace CloudStorage
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at
 			// StartByte 8192 give 12288 for the next append.
-			StartByte = StartByte + chunk.r();
+			StartByte = StartByte + chunk.GetLength();
 		}
 
 		/// <summary>

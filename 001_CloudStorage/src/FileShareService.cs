@@ -57,7 +57,7 @@ namespace CloudStorage {
 	queryParams.Clear();
 	rangeList.Clear();
 	entries.Clear();
-	contentBytes.l();
+	contentBytes.Reset();
 	marker.Clear();
 	shareName.Clear();
 	sharedAccessSignature.Clear();
@@ -135,10 +135,10 @@ namespace CloudStorage {
 	return rangeList;
 }
  public byte[] GetContentBytes()  {
-	return contentBytes.b();
+	return contentBytes.GetBytes();
 }
  public void SetContentBytes(byte[] value)  {
-	contentBytes.I(value);
+	contentBytes.Load(value);
 }
  public string GetMarker()  {
 	return marker.GetText();
@@ -808,7 +808,7 @@ namespace CloudStorage {
 	bool gzip, update;
 
 	headerValue = new TextBuffer2();
-	count = source != null ? source.r() : GetUploadSize(contentBytes);
+	count = source != null ? source.GetLength() : GetUploadSize(contentBytes);
 	last = count;
 	// Decrement only when there is data, so last is never below offset.
 	if (last > 0) --last;
@@ -826,7 +826,7 @@ namespace CloudStorage {
 			update = await CanSkipUploadAsync("");
 			gzip = update;
 			if (gzip) {
-				await SendChunkAsync(url,5,contentBytes.b(),contentBytes.r(),false);
+				await SendChunkAsync(url,5,contentBytes.GetBytes(),contentBytes.GetLength(),false);
 			}
 			else {
 				signer.n(count);
@@ -834,7 +834,7 @@ namespace CloudStorage {
 			}
 		}
 		else {
-			await SendChunkAsync(url,5,source.b(),source.r(),false);
+			await SendChunkAsync(url,5,source.GetBytes(),source.GetLength(),false);
 		}
 	}
 	finally {
@@ -885,7 +885,7 @@ namespace CloudStorage {
  /// </summary>
  protected internal override async System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 small, long offset)  {
 	await WriteRangeAsync(uploadUrl.GetText(), StartByte, small);
-	StartByte += small.r();
+	StartByte += small.GetLength();
 }
  protected internal override async System.Threading.Tasks.Task SendChunkAsync(string url, int dimension, byte[] buffer, int bytes, bool position)  {
 	TextBuffer2 u;

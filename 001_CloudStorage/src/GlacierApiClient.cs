@@ -38,7 +38,7 @@ namespace CloudStorage
 			vaults.Clear();
 			notificationConfig.K();
 			requestId.Clear();
-			requestData.l();
+			requestData.Reset();
 			responseText.Clear();
 			vaultMarker.Clear();
 			jobMarker.Clear();
@@ -76,11 +76,11 @@ namespace CloudStorage
 		}
 		public byte[] GetAutoClose()
 		{
-			return requestData.b();
+			return requestData.GetBytes();
 		}
 		public void SetData(byte[] value)
 		{
-			requestData.I(value);
+			requestData.Load(value);
 		}
 		public string GetUrl()
 		{
@@ -390,7 +390,7 @@ namespace CloudStorage
 					throw new ApiException(602, "You must set TransferredRequest to On first.");
 				if (request.IsQuery())
 				{
-					result = StringUtil2.VY(c) + StringUtil2.VY(fqq.M());
+					result = StringUtil2.VY(c) + StringUtil2.VY(fqq.ToArray());
 				}
 				else
 				{
@@ -501,7 +501,7 @@ namespace CloudStorage
 			// Output is streamed to a file or stream when one is configured, and the transfer is
 			// always finished even if the request fails.
 			BeginTransfer(true);
-			requestData.l();
+			requestData.Reset();
 			try
 			{
 				await SendRequestAsync();
@@ -530,13 +530,13 @@ namespace CloudStorage
 					}
 					else
 					{
-						requestData.l();
+						requestData.Reset();
 					}
 				}
 			}
 			if (DownloadTempFile.Length() > 0)
 			{
-				requestData.l();
+				requestData.Reset();
 				responseText.Clear();
 				// The downloaded temporary file is read back into the data buffer and then
 				// deleted.
@@ -1548,7 +1548,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				body.AppendBytes(requestData.b());
+				body.AppendBytes(requestData.GetBytes());
 			}
 			BeginNestedProgress(body.Length());
 		}
@@ -1717,7 +1717,7 @@ namespace CloudStorage
 				else
 				{
 					ReadResponseText(responseText);
-					requestData.l();
+					requestData.Reset();
 				}
 				break;
 			case 13:

@@ -71,7 +71,7 @@ namespace CloudStorage {
 		/// <summary>The bytes as chars one for one.</summary>
 		public string W() { return TextFormat.Raw(data, 0, count); }
 		public void n() { count = 0; }
-		public static bool o(byte[] a, byte[] b) { return ByteBuffer3.S(a, b); }
+		public static bool o(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 	}
 
 	/// <summary>An HTTP header of the async family: a name and a value (continuation lines are appended).</summary>

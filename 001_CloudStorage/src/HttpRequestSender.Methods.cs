@@ -164,7 +164,7 @@ namespace CloudStorage
 			this.redirectLocation = "";
 			this.contentType = "";
 			this.ResponseCode = 0;
-			this.encodedBody.I();
+			this.encodedBody.Reset();
 			this.FlushBuffer();
 			await this.SendHeadersAsync(true);
 			this.ApplyProxyAuth();

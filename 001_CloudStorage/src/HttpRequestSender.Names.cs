@@ -274,10 +274,10 @@ namespace CloudStorage {
 		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
 		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
 		private void G() { ResetCounters(); }
-		protected internal void to() { outputBuffer.x(); }
+		protected internal void to() { outputBuffer.Reset(); }
 		private void ResetResponseState() { FlushBuffer(); }
 		private void SetResponseText(string text) {
-			outputBuffer.x();
+			outputBuffer.Reset();
 			if (!string.IsNullOrEmpty(text)) outputBuffer.J(awn.o(text));
 		}
 
@@ -519,7 +519,7 @@ namespace CloudStorage {
 		/// <summary>A custom method name for the next request ("" for the action's own).</summary>
 		protected internal void iC(string method) { SetRequestMethod2(method); }
 		/// <summary>The size the response buffer is made ready for.</summary>
-		protected internal void mB(int size) { outputBuffer.e(size); }
+		protected internal void mB(int size) { outputBuffer.EnsureCapacity(size); }
 		/// <summary>TransferredDataLimit: the most response bytes kept (0 no limit).</summary>
 		protected internal void ij(long limit) { SetMaxResponseSize(limit); }
 		/// <summary>The response body's mode: 1 kept in memory, 2 written to the target stream, 0 dropped.</summary>

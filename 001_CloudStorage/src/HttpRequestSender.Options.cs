@@ -710,7 +710,7 @@ namespace CloudStorage
 				// writes end up in the general handler as well.
 				if (!v.IsQuery())
 				{
-					this.fqt.e(v.GetInt());
+					this.fqt.EnsureCapacity(v.GetInt());
 				}
 				return await this.qL(v);
 			}

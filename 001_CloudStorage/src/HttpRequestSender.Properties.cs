@@ -331,7 +331,7 @@ namespace CloudStorage
 			this.ResponseSize = 0;
 			this.RedirectCount = 0;
 			if (this.RequestStream != null)
-				this.RequestStream.x();
+				this.RequestStream.Reset();
 		}
 
 		public bool IsIdle()
@@ -624,7 +624,7 @@ namespace CloudStorage
 		{
 			if (this.RequestStream == null)
 				return "";
-			return StringUtil2.Vb(this.RequestStream.M());
+			return StringUtil2.Vb(this.RequestStream.ToArray());
 		}
 
 		public bool IsDecodingEnabled()
@@ -921,12 +921,12 @@ namespace CloudStorage
 
 		public byte[] GetRawBody()
 		{
-			return this.outputBuffer.M();
+			return this.outputBuffer.ToArray();
 		}
 
 		public string GetEncodedBody()
 		{
-			return this.encodedBody.K();
+			return this.encodedBody.ToRawString();
 		}
 
 		public long GetTotalBytes()
@@ -952,9 +952,9 @@ namespace CloudStorage
 		protected internal void FlushBuffer()
 		{
 			if (this.mO)
-				this.outputBuffer.I();
+				this.outputBuffer.Reset();
 			else
-				this.outputBuffer.x();
+				this.outputBuffer.Reset();
 		}
 
 		private byte[] ParseSpnegoResponse(byte[] token)

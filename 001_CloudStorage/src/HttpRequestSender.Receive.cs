@@ -99,7 +99,7 @@ namespace CloudStorage
               // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
               // already written and 300 read, only 100 are written. Once the cap is reached, the
               // result is zero or negative and nothing is written.
-              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.H()));
+              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.GetCount()));
             }
             if (WriteLength > 0)
             {
@@ -397,7 +397,7 @@ namespace CloudStorage
                   if (fqp > 0)
                   {
                     // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
-                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.H()));
+                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.GetCount()));
                   }
                   if (ChunkBytes > 0)
                   {
@@ -493,7 +493,7 @@ namespace CloudStorage
             {
               // A mismatch raises an error but does not stop parsing. The state still returns to 2
               // so the next chunk-size line is read.
-              if (!ByteBuffer3.S(fqu, CharsetHolder.awe))
+              if (!ByteBuffer3.BytesEqual(fqu, CharsetHolder.awe))
               {
                 ApiException ChunkError = new ApiException(164, "Malformed encoding found in chunked-encoding.");
                 FireError(ChunkError.GetCode(), ChunkError.GetMessage());

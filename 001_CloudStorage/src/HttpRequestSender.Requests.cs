@@ -200,7 +200,7 @@ namespace CloudStorage
 					fpe = "";
 					ev = "";
 					foj = 0;
-					fqs.I();
+					fqs.Reset();
 					to();
 					try
 					{

@@ -14,7 +14,7 @@ namespace CloudStorage
 		private async Task SendRequestAsync(string url, bool includeBody)
 		{
 			fqz.Clear();
-			fqs.I();
+			fqs.Reset();
 			if (!Am())
 			{
 				Lq(url);
@@ -279,7 +279,7 @@ namespace CloudStorage
 					}
 
 					fpn = ((ChatSession)this).h;
-					fqs.I();
+					fqs.Reset();
 					fqz.Clear();
 					foj = 1;
 					await oh(true);

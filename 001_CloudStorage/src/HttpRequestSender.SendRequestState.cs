@@ -51,7 +51,7 @@ internal partial class HttpRequestSender : FormUploader
             Owner.fpu =  "";
             Owner.fpv = "";
             Owner.fqz .Clear();
-            Owner.fqs.I();
+            Owner.fqs.Reset();
             if (!Owner.Am())
             {
                 Owner.Lq(Method);
@@ -246,7 +246,7 @@ internal partial class HttpRequestSender : FormUploader
         private async Task ConnectAsync()
         {
             owner.fqz.Clear();
-            owner.fqs.I();
+            owner.fqs.Reset();
             if (!owner.Am())
             {
                 owner.Lq(requestUrl);

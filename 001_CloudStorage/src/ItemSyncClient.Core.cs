@@ -356,94 +356,94 @@ AddHeaderIfValue("type", userListType.GetText());
  /// so quotes or backslashes in them change the JSON.
  /// </summary>
  private void BuildShareBody(int shareType, bool forEmail, LinkOptionsData options) {
-  shareBody.l();
-  shareBody.C("{\r\n");
-  shareBody.C("\"ShareType\":\"");
-  shareBody.C(shareType == 0 ? "Send" : "Request");
-  shareBody.C("\",\r\n");
+  shareBody.Reset();
+  shareBody.Append("{\r\n");
+  shareBody.Append("\"ShareType\":\"");
+  shareBody.Append(shareType == 0 ? "Send" : "Request");
+  shareBody.Append("\",\r\n");
   if (shareType == 0) {
-    shareBody.C("\"Items\":[");
+    shareBody.Append("\"Items\":[");
     // Items go as bare id strings in the email form and as {"Id":...} objects otherwise; the last
     // item closes the array. With no ids the array is never closed.
     for (int i = 0; i < itemIds.Count(); i++) {
-     shareBody.C(forEmail ? "\"" : "{\"Id\":\"");
-     shareBody.C(itemIds.Get(i));
+     shareBody.Append(forEmail ? "\"" : "{\"Id\":\"");
+     shareBody.Append(itemIds.Get(i));
      if (!(i == itemIds.Count() - 1)) {
-       shareBody.C(forEmail ? "\"," : "\"},\r\n");
+       shareBody.Append(forEmail ? "\"," : "\"},\r\n");
      }
      else {
-      shareBody.C(forEmail ? "\"],\r\n" : "\"}],\r\n");
+      shareBody.Append(forEmail ? "\"],\r\n" : "\"}],\r\n");
      }
     }
   }
   else if (shareType == 1) {
    if (forEmail) {
-    shareBody.C("\"FolderId\":\"");
-    shareBody.C(folderId.GetText());
-    shareBody.C("\",\r\n");
+    shareBody.Append("\"FolderId\":\"");
+    shareBody.Append(folderId.GetText());
+    shareBody.Append("\",\r\n");
    }
    else {
-    shareBody.C("\"Parent\":{\"Id\":\"");
-    shareBody.C(folderId.GetText());
-    shareBody.C("\"},\r\n");
+    shareBody.Append("\"Parent\":{\"Id\":\"");
+    shareBody.Append(folderId.GetText());
+    shareBody.Append("\"},\r\n");
    }
   }
   if (forEmail) {
-    shareBody.C("\"Emails\":[");
+    shareBody.Append("\"Emails\":[");
     // The closing bracket is written only after the last address, so an empty email list leaves
     // the array open.
     for (int i = 0; i < emails.Count(); i++) {
-      shareBody.C("\"");
-      shareBody.C(emails.Get(i));
-      shareBody.C("\"");
+      shareBody.Append("\"");
+      shareBody.Append(emails.Get(i));
+      shareBody.Append("\"");
       if (!(i == emails.Count() - 1)) {
-        shareBody.C(",");
+        shareBody.Append(",");
       }
       else {
-        shareBody.C("],\r\n");
+        shareBody.Append("],\r\n");
       }
     }
-    shareBody.C("\"Subject\":\"");
-    shareBody.C(subject.GetText());
-    shareBody.C("\",\r\n\"Body\":\"");
-    shareBody.C(messageBody.GetText());
-    shareBody.C("\",\r\n");
+    shareBody.Append("\"Subject\":\"");
+    shareBody.Append(subject.GetText());
+    shareBody.Append("\",\r\n\"Body\":\"");
+    shareBody.Append(messageBody.GetText());
+    shareBody.Append("\",\r\n");
   }
   // Title and expiration appear only when set, so the server defaults stay in force.
   if (GetLength(options.S()) != 0) {
-   shareBody.C("\"Title\":\"");
-   shareBody.C(options.S());
-   shareBody.C("\",\r\n");
+   shareBody.Append("\"Title\":\"");
+   shareBody.Append(options.S());
+   shareBody.Append("\",\r\n");
   }
   if (GetLength(options.r()) != 0) {
-   shareBody.C("\"ExpirationDate\":\"");
-   shareBody.C(options.r());
-   shareBody.C("\",\r\n");
+   shareBody.Append("\"ExpirationDate\":\"");
+   shareBody.Append(options.r());
+   shareBody.Append("\",\r\n");
   }
-  shareBody.C("\"ShareAccessLevel\":\"");
+  shareBody.Append("\"ShareAccessLevel\":\"");
   // An access level outside 0 to 3 writes an empty string.
   switch (options.q()) {
    case 0:
-    shareBody.C("Anonymous");
+    shareBody.Append("Anonymous");
     break;
    case 1:
-    shareBody.C("RequireUserInfo");
+    shareBody.Append("RequireUserInfo");
     break;
    case 2:
-    shareBody.C("RequireLoginEmployeesAndClients");
+    shareBody.Append("RequireLoginEmployeesAndClients");
     break;
    case 3:
-    shareBody.C("RequireLoginEmployeesOnly");
+    shareBody.Append("RequireLoginEmployeesOnly");
     break;
   }
-  shareBody.C("\",\r\n");
+  shareBody.Append("\",\r\n");
   if (options.K()) {
-    shareBody.C("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\"},\r\n");
+    shareBody.Append("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\"},\r\n");
   }
   // MaxDownloads is the last field, so it alone carries no trailing comma.
-  shareBody.C("\"MaxDownloads\":\"");
+  shareBody.Append("\"MaxDownloads\":\"");
   shareBody.l(options.v());
-  shareBody.C("\"\r\n}");
+  shareBody.Append("\"\r\n}");
  }
  /// <summary>
  /// useCurrentIds builds the principal and item from the client's current ids instead of the

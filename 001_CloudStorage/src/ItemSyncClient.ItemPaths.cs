@@ -241,7 +241,7 @@ namespace CloudStorage {
 
 			// Per-upload state is reset so the next upload starts with empty hashes, size zero and
 			// no finished flag.
-			eth.l();
+			eth.Reset();
 			chunkHash.Clear();
 			fileHash.Clear();
 
@@ -263,11 +263,11 @@ namespace CloudStorage {
 				uploadFinished = true;
 			}
 			L(Chunk, "", chunkHash);
-			eth.I(Chunk.b());
+			eth.Load(Chunk.GetBytes());
 			await ExecuteCommandAsync(8);
 			// The offset only advances after the send returns, so a failed send leaves StartByte
 			// at the start of the same chunk.
-			StartByte += Chunk.r();
+			StartByte += Chunk.GetLength();
 		}
 		#endregion Methods 
 	}

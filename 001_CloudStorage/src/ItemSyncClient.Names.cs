@@ -119,13 +119,13 @@ namespace CloudStorage {
     /// is neither.</summary>
     private async Task<bool> LoadFileAsync(string path) {
       if (GetLength(path) > 0) {
-        bodyBuffer.I(System.IO.File.ReadAllBytes(path));
+        bodyBuffer.Load(System.IO.File.ReadAllBytes(path));
         return true;
       }
       if (UploadStream == null) return false;
       System.IO.MemoryStream copy = new System.IO.MemoryStream();
       await ((System.IO.Stream)UploadStream).CopyToAsync(copy);
-      bodyBuffer.I(copy.ToArray());
+      bodyBuffer.Load(copy.ToArray());
       return true;
     }
 
@@ -169,7 +169,7 @@ namespace CloudStorage {
       pd();
       jy(id, "Item id must be set before calling this method.");
       itemId.Set(id);
-      bodyBuffer.l();
+      bodyBuffer.Reset();
       BeginTransfer(true);
       downloading = true;
       try {
@@ -200,7 +200,7 @@ namespace CloudStorage {
   /// <summary>The names under which ItemSyncClient reaches the request writers and the HTTP sender.</summary>
   internal static class ShareFileRequests {
     /// <summary>Appends a number as text.</summary>
-    public static void l(this ByteBuffer2 buffer, long number) { buffer.C(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
+    public static void l(this ByteBuffer2 buffer, long number) { buffer.Append(number.ToString(System.Globalization.CultureInfo.InvariantCulture)); }
     public static byte[] Encode(this TextDecoder charset, string text) { return charset.o(text); }
     public static Task BeginObjectAsync(this JsonTextWriter writer) {
       writer.StartObject(null);

@@ -66,7 +66,7 @@ namespace CloudStorage {
 			// the path is also empty.
 			if (GetLength(path) == 0) throw new ApiException(202, "RequestPath must not be empty.");
 			customPath.Set(path);
-			shareBody.v(content);
+			shareBody.SetText(content);
 			// Request options are set before command 26 runs, and the body is read into bodyBuffer
 			// only after the command completes.
 			U(false, -1L, false);

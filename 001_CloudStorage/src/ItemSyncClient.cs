@@ -158,9 +158,9 @@ namespace CloudStorage
 			fallbackItemId.Clear();
 			resolvedPath.Clear();
 			fileName.Clear();
-			shareBody.l();
-			bodyBuffer.l();
-			checksumBuffer.l();
+			shareBody.Reset();
+			bodyBuffer.Reset();
+			checksumBuffer.Reset();
 			chunkHash.Clear();
 			this.fileHash.Clear();
 			this.customMethod.Clear();
@@ -266,11 +266,11 @@ namespace CloudStorage
 		}
 		public byte[] GetUploadBuffer()
 		{
-			return bodyBuffer.b();
+			return bodyBuffer.GetBytes();
 		}
 		public void SetUploadBuffer(byte[] aa)
 		{
-			bodyBuffer.I(aa);
+			bodyBuffer.Load(aa);
 		}
 		public OAuthConfig GetConnectionInfo()
 		{
@@ -369,7 +369,7 @@ namespace CloudStorage
 				primaryItemId.Clear();
 				return;
 			case 9:
-				bodyBuffer.l();
+				bodyBuffer.Reset();
 				return;
 			case 10:
 			case 29:

@@ -210,7 +210,7 @@ namespace CloudStorage {
                             reader = new FileUploadStream(fileSource);
                             while ((bytesRead = (await reader.ReadAsync(chunkBuffer))) > 0)
                             {
-                                imageBuffer.C(chunkBuffer, 0, bytesRead);
+                                imageBuffer.Append(chunkBuffer, 0, bytesRead);
                             }
 
                             reader.CloseStream();
@@ -242,12 +242,12 @@ namespace CloudStorage {
                     // match is case-sensitive.
                     if (path.EndsWith(".svg", StringComparison.Ordinal))
                     {
-                        result = StringUtil2.Vm(imageBuffer.M());
+                        result = StringUtil2.Vm(imageBuffer.ToArray());
                     }
                     else
                     {
                         string base64Data;
-                        base64Data = StringUtil2.o(imageBuffer.M());
+                        base64Data = StringUtil2.o(imageBuffer.ToArray());
                         // Every other local file is labelled image/png whatever its real format.
                         result = ("<img src=\"data:image/png;base64," + (base64Data + "\" />"));
                     }

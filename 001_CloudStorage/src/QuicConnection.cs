@@ -570,7 +570,7 @@ namespace CloudStorage
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
 				var expectedTag = tls.e(originalId, token);
-				if (!ByteBuffer3.S(tag, expectedTag))
+				if (!ByteBuffer3.BytesEqual(tag, expectedTag))
 				{
 					OnRetryFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
 					return;

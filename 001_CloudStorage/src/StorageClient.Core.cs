@@ -197,7 +197,7 @@ namespace CloudStorage {
           // makes every indexed read fail until it is filled again.
           this.session.folderItems.Clear();
           this.session.webhookList.Clear();
-          this.session.thumbnailBytes.l();
+          this.session.thumbnailBytes.Reset();
           this.session.fileName.Clear();
           this.session.sessionEndpointsStatus.Clear();
           this.session.retryAfter.Clear();

@@ -114,12 +114,12 @@ namespace CloudStorage
 
         public byte[] GetThumbnailBytes()
         {
-            return thumbnailBytes.b();
+            return thumbnailBytes.GetBytes();
         }
 
         public void SetThumbnailBytes(byte[] value)
         {
-            thumbnailBytes.I(value);
+            thumbnailBytes.Load(value);
         }
 
         public string GetFileName()

@@ -19,7 +19,7 @@ namespace CloudStorage {
 		public static byte[] CopyRange(byte[] data, int offset, int count) { return U(data, offset, count); }
 		public static byte[] W(byte[] data) { return data == null ? new byte[0] : U(data, 0, data.Length); }
 		public static byte[] EmptyIfNull(byte[] data) { return data ?? new byte[0]; }
-		public static bool mg(byte[] a, byte[] b) { return ByteBuffer3.S(a, b); }
+		public static bool mg(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 		/// <summary>The big-endian number in data[offset, offset+count).</summary>
 		public static int I(byte[] data, int offset, int count) { int r = 0; for (int i = 0; i < count; i++) r = r << 8 | data[offset + i]; return r; }
 

@@ -73,7 +73,7 @@ namespace CloudStorage {
 		// ---- keys ----
 		/// <summary>The destination id of the client's Initial: the Initial keys come from it (RFC 9001 5.2).</summary>
 		public void n(byte[] destinationId) {
-			if (initialDestination != null && ByteBuffer3.S(initialDestination, destinationId)) return;
+			if (initialDestination != null && ByteBuffer3.BytesEqual(initialDestination, destinationId)) return;
 			initialDestination = destinationId;
 			byte[] initialSecret = CipherSuiteNames.l(Hash, InitialSalt, destinationId);
 			writeKeys[0] = new PacketKeys(Hash, ExpandLabel(initialSecret, "client in", 32), KeyLength);
@@ -108,7 +108,7 @@ namespace CloudStorage {
 			if (lastRetry == null) return CharsetHolder.Empty;
 			byte[] pseudo = Asn1Node.Concat(new byte[] { (byte)originalId.Length }, originalId, lastRetry.Pseudo);
 			byte[] tag = new GcmCipher(RetryKey).Encrypt(RetryNonce, pseudo, CharsetHolder.Empty);
-			if (ByteBuffer3.S(tag, lastRetry.Tag)) retryToken = token ?? CharsetHolder.Empty;
+			if (ByteBuffer3.BytesEqual(tag, lastRetry.Tag)) retryToken = token ?? CharsetHolder.Empty;
 			return tag;
 		}
 
@@ -204,7 +204,7 @@ namespace CloudStorage {
 		private void ReadServerHello(PacketBuffer2 body) {
 			body.Skip(2);
 			byte[] random = body.ReadBytes(32);
-			if (ByteBuffer3.S(random, HashFactory.I(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
+			if (ByteBuffer3.BytesEqual(random, HashFactory.I(Hash).ComputeHash(Encoding.ASCII.GetBytes("HelloRetryRequest")))) {
 				throw new ApiException(1999, "TLS HelloRetryRequest is not supported.");
 			}
 			body.Skip(body.ReadUInt8());
@@ -245,7 +245,7 @@ namespace CloudStorage {
 
 		private async Task FinishAsync(PacketBuffer2 body, byte[] message) {
 			byte[] expected = HashFactory.HMAC(Hash, ExpandLabel(serverHandshakeSecret, "finished", 32), TranscriptHash());
-			if (!ByteBuffer3.S(expected, body.ReadRest())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
+			if (!ByteBuffer3.BytesEqual(expected, body.ReadRest())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
 			transcript.Write(message, 0, message.Length);
 			byte[] hash = TranscriptHash();
 			byte[] master = CipherSuiteNames.l(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);

@@ -14,7 +14,7 @@ namespace CloudStorage {
 				return false;
 			}
 			if (data.Length == 0) return false;
-			return ByteBuffer3.e(data, NtlmSignature) < 0;
+			return ByteBuffer3.IndexOf(data, NtlmSignature) < 0;
 		}
 	}
 }

@@ -414,7 +414,7 @@ namespace CloudStorage {
       try {
         try {
           if (data != null) {
-            hash = CachedHash.ComputeHash(data.T(), 0, data.r());
+            hash = CachedHash.ComputeHash(data.GetBuffer(), 0, data.GetLength());
           }
           else if (fileName.Length > 0) {
             fileStream = new FileUploadStream(fileName);
@@ -434,7 +434,7 @@ namespace CloudStorage {
             hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
           }
           else {
-            hash = CachedHash.ComputeHash(fallback.T(), 0, fallback.r());
+            hash = CachedHash.ComputeHash(fallback.GetBuffer(), 0, fallback.GetLength());
           }
         }
         catch (System.Exception ex) {
@@ -542,8 +542,8 @@ namespace CloudStorage {
           closeInput = ((ChatSession)this).eo();
           input = inputStream;
         }
-        else if (data != null && data.r() > 0) {
-          input = new BufferInputStream(data.b());
+        else if (data != null && data.GetLength() > 0) {
+          input = new BufferInputStream(data.GetBytes());
         }
         else {
           try {
@@ -613,30 +613,30 @@ namespace CloudStorage {
             if (bytesRead > 0) {
               int blockBytes = 0;
               int numOutBytes = 0;
-              transformedBuffer.l();
+              transformedBuffer.Reset();
 
               int blockSizeBytes = TransferCrypto.GetBlockSize(cryptor) / 8;
               chunkMode = encrypt ? 2 : 3;
-              pendingBuffer.J(fileBytes, bytesRead);
+              pendingBuffer.Append(fileBytes, bytesRead);
               if (streamCipher) {
-                blockBytes = pendingBuffer.r();
+                blockBytes = pendingBuffer.GetLength();
               }
               else {
-                blockBytes = (pendingBuffer.r() / blockSizeBytes - 1) * blockSizeBytes;
+                blockBytes = (pendingBuffer.GetLength() / blockSizeBytes - 1) * blockSizeBytes;
               }
 
               if (blockBytes > 0) {
                 try {
                   byte[] outBytes = new byte[blockBytes];
-                  numOutBytes = transform.TransformBlock(pendingBuffer.b(), 0, blockBytes, outBytes, 0);
-                  transformedBuffer.J(outBytes, numOutBytes);
+                  numOutBytes = transform.TransformBlock(pendingBuffer.GetBytes(), 0, blockBytes, outBytes, 0);
+                  transformedBuffer.Append(outBytes, numOutBytes);
                 }
                 catch (System.Exception ex) {
                   throw new ApiException(ApiException.ErrorMessage(ex));
                 }
-                pendingBuffer.n(blockBytes);
+                pendingBuffer.RemoveStart(blockBytes);
               }
-              output.Write(transformedBuffer.b());
+              output.Write(transformedBuffer.GetBytes());
             }
           } while (bytesRead > 0);
 
@@ -646,7 +646,7 @@ namespace CloudStorage {
           }
           byte[] finalBytes;
           try {
-            finalBytes = transform.TransformFinalBlock(pendingBuffer.b(), 0, pendingBuffer.r());
+            finalBytes = transform.TransformFinalBlock(pendingBuffer.GetBytes(), 0, pendingBuffer.GetLength());
           }
           catch (System.Exception ex) {
             int code = ApiException.ErrorCode(ex);
@@ -667,7 +667,7 @@ namespace CloudStorage {
           }
           if (closeOutput && output != null) {
             if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
-              data.I(((ByteBuffer3)(object)output).r());
+              data.Load(((ByteBuffer3)(object)output).ToArray());
             }
             output.CloseStream();
             output = null;
@@ -797,7 +797,7 @@ namespace CloudStorage {
       else if (LocalFileStore.uz() != 0) {
         return new FileInfo(this.GetLocalFilePath()).b();
       }
-      else if (data.r() != 0) return data.r();
+      else if (data.GetLength() != 0) return data.GetLength();
       else return 0L;
     }
 
@@ -933,23 +933,23 @@ namespace CloudStorage {
     private async System.Threading.Tasks.Task ReadChunkAsync(IAuthMethod source, ByteBuffer2 data, bool fromFile, long totalLength, ByteBuffer2 chunk) {
       int chunkLength = (int)(totalLength - StartByte > FragmentBufferSize ? FragmentBufferSize : totalLength - StartByte);
       if (UploadStream != null | fromFile) {
-        chunk.M(chunkLength);
+        chunk.SetZeroed(chunkLength);
         int remaining = chunkLength;
         while (remaining > 0) {
           try {
             int before = remaining;
-            int read = await source.ReadBytesAsync(chunk.T(), chunkLength - remaining, remaining);
+            int read = await source.ReadBytesAsync(chunk.GetBuffer(), chunkLength - remaining, remaining);
             remaining = before - read;
           }
           catch (System.IO.IOException ex) {
-            chunk.l();
+            chunk.Reset();
             if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.ErrorMessage(ex));
             throw new ApiException(612, "Error when reading stream: " + ApiException.ErrorMessage(ex));
           }
         }
       }
       else {
-        chunk.p(data.Y((int)StartByte), chunkLength);
+        chunk.SetBytes(data.CopyFrom((int)StartByte), chunkLength);
       }
     }
 
@@ -1209,7 +1209,7 @@ namespace CloudStorage {
 
     protected internal void ReadBodyText(TextBuffer2 output) {
       byte[] body = tb();
-      if (ByteBuffer3.C(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
       else output.Set(awn.Y(body));
     }
 
@@ -1217,7 +1217,7 @@ namespace CloudStorage {
     }
 
     protected internal void ReadBodyBytes(ByteBuffer2 data) {
-      data.I(tb());
+      data.Load(tb());
     }
 
     protected internal async System.Threading.Tasks.Task SendWithRetryAsync(int action, bool readBody) {
@@ -1262,7 +1262,7 @@ namespace CloudStorage {
 
     private void WriteRawRequest(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.M()));
+      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.ToArray()));
     }
 
     private void WriteRawResponse(TextBuffer2 output) {

@@ -95,7 +95,7 @@ namespace CloudStorage {
 
 		/// <summary>Sends the object content (A, else the local file) to a URL with a method.</summary>
 		protected internal Task C(string address, int method, ByteBuffer2 data) {
-			byte[] content = data.r() > 0 || GetLocalFile().Length == 0 ? data.b() : System.IO.File.ReadAllBytes(GetLocalFile());
+			byte[] content = data.GetLength() > 0 || GetLocalFile().Length == 0 ? data.GetBytes() : System.IO.File.ReadAllBytes(GetLocalFile());
 			return SendChunkAsync(address, method, content, -1, true);
 		}
 

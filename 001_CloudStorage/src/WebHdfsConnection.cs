@@ -36,7 +36,7 @@ namespace CloudStorage {
 			password.Clear();
 			baseUrl.Clear();
 			this.userName.Clear();
-			fileData.q();
+			fileData.Clear();
 			customParams.Clear();
 			fileStatuses.Clear();
 		}
@@ -68,9 +68,9 @@ namespace CloudStorage {
 		public ObjectList GetExtraParameters() { return customParams; }
 		public long GetReadLength() { return readLength; }
 		public void SetReadLength(long value) { readLength = value; }
-		public byte[] ElementName() { return fileData.v(); }
+		public byte[] ElementName() { return fileData.ToArray(); }
 		public void SetWriteBuffer(byte[] value) {
-			fileData.C(value);
+			fileData.Set(value);
 		}
 		public ObjectList GetFileStatuses() { return fileStatuses; }
 		public string SubTree() { return baseUrl.GetText(); }
@@ -482,7 +482,7 @@ namespace CloudStorage {
 				this.redirected = true;
 				eS(contentLength);
 				if (useFile) {
-					WriteBody(location.GetText(), method, fileData.v(), fileData.l(), true);
+					WriteBody(location.GetText(), method, fileData.ToArray(), fileData.Length(), true);
 				}
 				else {
 					SendTextRequest(location.GetText(), method, "");

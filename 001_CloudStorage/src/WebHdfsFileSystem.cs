@@ -42,7 +42,7 @@ namespace CloudStorage
 			password.Clear();
 			basePath.Clear();
 			servicePrincipal.Clear();
-			contentBuffer.l();
+			contentBuffer.Reset();
 			requestParams.Clear();
 			fileStatuses.Clear();
 		}
@@ -106,11 +106,11 @@ namespace CloudStorage
 		}
 
 		public Byte[] GetContentBuffer() {
-			return contentBuffer.b();
+			return contentBuffer.GetBytes();
 		}
 
 		public void SetContentBuffer(Byte[] value) {
-			contentBuffer.I(value);
+			contentBuffer.Load(value);
 		}
 
 		public ObjectList2 GetFileStatuses()
@@ -697,7 +697,7 @@ namespace CloudStorage
 				useLocationUrl = true;
 				BeginNestedProgress(size);
 				if (sendBuffer) {
-					await WriteBytesAsync(location.GetText(), method, contentBuffer.b(), contentBuffer.r(), true);
+					await WriteBytesAsync(location.GetText(), method, contentBuffer.GetBytes(), contentBuffer.GetLength(), true);
 				} else {
 					await SendCommandAsync(location.GetText(), method, "");
 				}

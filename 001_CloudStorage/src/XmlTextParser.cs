@@ -501,12 +501,12 @@ namespace CloudStorage {
         // '>'.
         do {
           current = (byte)(stream.ReadByte() & 0xFF);
-          header.n(current);
+          header.AppendByte(current);
         } while (current != 0x3E && stream.uB() > 0);
-        string declaration = StringUtil2.mA(header.M(), detectedEncoding);
+        string declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
         while (!declaration.EndsWith(">", StringComparison.Ordinal) && stream.uB() > 0) {
-          header.n((byte)(stream.ReadByte() & 0xFF));
-          declaration = StringUtil2.mA(header.M(), detectedEncoding);
+          header.AppendByte((byte)(stream.ReadByte() & 0xFF));
+          declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
         }
         await AppendTextAsync(declaration);
       }

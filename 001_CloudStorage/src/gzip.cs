@@ -12,7 +12,7 @@ namespace CloudStorage
             inflater = null;
             deflateBuffer = null;
             gzipHeader = null;
-            if (output != null) { output.x(); }
+            if (output != null) { output.Reset(); }
             encoding = null;
             compressedStream = null;
             zlibHeader = null;
@@ -39,7 +39,7 @@ namespace CloudStorage
             gzipHeader = (value.Equals("gzip") ? new ByteBuffer3() : null);
             zlibHeader = (value.Equals("deflate") ? new ByteBuffer3() : null);
             if (chunk == null) { chunk = new byte[65536]; }
-            if (output == null) { output = new ByteBuffer3(65536); } else { output.x(); }
+            if (output == null) { output = new ByteBuffer3(65536); } else { output.Reset(); }
             if (rawDeflate)
             {
                 deflateBuffer = new DeflateBuffer();
@@ -56,12 +56,12 @@ namespace CloudStorage
             int read;
             if (gzipHeader != null)
             {
-                gzipHeader.C(data, offset, count);
+                gzipHeader.Append(data, offset, count);
                 /*
                 GZIP header:
                 */
                 int pos = 0;
-                byte[] header = gzipHeader.M();
+                byte[] header = gzipHeader.ToArray();
                 if (pos + 3 > header.Length) { return false; }
                 /*
                 check magic header:
@@ -159,21 +159,21 @@ namespace CloudStorage
 
             if (zlibHeader != null)
             {
-                zlibHeader.C(data, offset, count);
+                zlibHeader.Append(data, offset, count);
 
                 /*
                 zlib header:
                 */
-                if (zlibHeader.H() < 2) return false;
-                int cmf = zlibHeader.Z(0) & 255;
-                int flg = zlibHeader.Z(1) & 255;
+                if (zlibHeader.GetCount() < 2) return false;
+                int cmf = zlibHeader.GetByteAt(0) & 255;
+                int flg = zlibHeader.GetByteAt(1) & 255;
                 if (cmf == 120 && (flg == 1 || flg == 94 || flg == 156 || flg == 218))
                 {
-                    data = zlibHeader.ev(2);
+                    data = zlibHeader.ToArrayFrom(2);
                 }
                 else
                 {
-                    data = zlibHeader.M();
+                    data = zlibHeader.ToArray();
                 }
                 count = data.Length;
                 offset = 0;
@@ -182,7 +182,7 @@ namespace CloudStorage
 
             read = 0;
 
-            output.I();
+            output.Reset();
 
             if (rawDeflate)
             {
@@ -190,7 +190,7 @@ namespace CloudStorage
                 do
                 {
                     read = deflateBuffer.ReadInflated(chunk, 0, chunk.Length);
-                    output.C(chunk, 0, read);
+                    output.Append(chunk, 0, read);
                 } while (deflateBuffer.GetAvailable() > 0);
             }
             else
@@ -199,7 +199,7 @@ namespace CloudStorage
                 do
                 {
                     read = inflater.I(chunk, 0, chunk.Length);
-                    output.C(chunk, 0, read);
+                    output.Append(chunk, 0, read);
                 } while (inflater.C() > 0);
             }
 
@@ -208,17 +208,17 @@ namespace CloudStorage
 
         public byte[] GetDecodedBytes()
         {
-            return output.C();
+            return output.ToArray();
         }
 
         public int GetDecodedLength()
         {
-            return output.H();
+            return output.GetCount();
         }
 
         public byte[] GetDecodedBuffer()
         {
-            return output.M();
+            return output.ToArray();
         }
 
         public bool IsDone()
@@ -258,7 +258,7 @@ namespace CloudStorage
             // proper close of the stream
             os.Close();
 
-            compressedStream = new BufferInputStream(per.r());
+            compressedStream = new BufferInputStream(per.ToArray());
             return compressedStream;
         }
 
@@ -776,7 +776,7 @@ namespace CloudStorage
                 }
                 buffer.T((byte)(value & 255));
             }
-            return buffer.b();
+            return buffer.GetBytes();
         }
 
         public static int DecodeInteger(ByteReader reader, int prefixBits)

@@ -97,7 +97,7 @@ namespace CloudStorage {
             // after a reset.
             searchFilters.Clear();
             previewEntries.Clear();
-            content.l();
+            content.Reset();
             searchQuery.Clear();
             folderScope.Clear();
             locale.Clear();
@@ -217,10 +217,10 @@ namespace CloudStorage {
             deleteEnabled = value;
         }
         public byte[] GetContent() {
-            return content.b();
+            return content.GetBytes();
         }
         public void SetContent(byte[] value) {
-            content.I(value);
+            content.Load(value);
         }
         public string GetSearchQuery() {
             return searchQuery.GetText();
