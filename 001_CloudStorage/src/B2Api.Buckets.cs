@@ -39,11 +39,11 @@ namespace CloudStorage {
    W("b2_start_large_file",request);
    ((ClientBase)this).K();
    await dud.Lq();
-   await ((ClientBase)this).i("bucketId",bucketId);
-   await ((ClientBase)this).i("fileName",fileName);
+   await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
+   await ((ClientBase)this).WriteJsonStringAsync("fileName",fileName);
    // When no content type is set, "b2/x-auto" is sent so the service picks the content type
    // itself.
-   await ((ClientBase)this).i("contentType",(cwl.Length()>0?cwl.GetText():"b2/x-auto"));
+   await ((ClientBase)this).WriteJsonStringAsync("contentType",(cwl.Length()>0?cwl.GetText():"b2/x-auto"));
    await g("fileInfo",false);
    await dud.LE();
    await T(request.GetText(),2,dud.r());
@@ -60,8 +60,8 @@ namespace CloudStorage {
    W("b2_update_bucket",request);
    ((ClientBase)this).K();
    await dud.Lq();
-   await ((ClientBase)this).i("accountId",cwb.e());
-   await ((ClientBase)this).i("bucketId",bucketId);
+   await ((ClientBase)this).WriteJsonStringAsync("accountId",cwb.e());
+   await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
    await f("bucketType",bucketType,2);
    if (includeBucketInfo) {
     await g("bucketInfo",true);

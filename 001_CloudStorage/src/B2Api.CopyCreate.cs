@@ -14,19 +14,19 @@ namespace CloudStorage {
             W("b2_copy_file", request);
             K();
             await dud.Lq();
-            await i("sourceFileId", sourceFileId);
+            await WriteJsonStringAsync("sourceFileId", sourceFileId);
             await f("destinationBucketId", destinationBucketId, 2);
-            await i("fileName", fileName);
+            await WriteJsonStringAsync("fileName", fileName);
             await f("range", icg.GetText(), 2);
             // Metadata is replaced only when this flag is set and at least one of these three
             // sources holds something; otherwise the copy keeps the source file's metadata.
             if (cwx && (cwl.Length() > 0 || s.Length() > 0 || cwf.Count > 0)) {
-                await i("metadataDirective", "REPLACE");
+                await WriteJsonStringAsync("metadataDirective", "REPLACE");
                 // Without an explicit content type, "b2/x-auto" is sent in its place.
-                await i("contentType", cwl.Length() > 0 ? cwl.GetText() : "b2/x-auto");
+                await WriteJsonStringAsync("contentType", cwl.Length() > 0 ? cwl.GetText() : "b2/x-auto");
                 await g("fileInfo", false);
             } else {
-                await i("metadataDirective", "COPY");
+                await WriteJsonStringAsync("metadataDirective", "COPY");
             }
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
@@ -45,8 +45,8 @@ namespace CloudStorage {
             W("b2_copy_part", request);
             K();
             await dud.Lq();
-            await i("sourceFileId", sourceFileId);
-            await i("largeFileId", multipartFileId);
+            await WriteJsonStringAsync("sourceFileId", sourceFileId);
+            await WriteJsonStringAsync("largeFileId", multipartFileId);
             await f("partNumber", partNumber);
             await f("range", icg.GetText(), 2);
             await dud.LE();
@@ -66,9 +66,9 @@ namespace CloudStorage {
             this.a(capabilities, ",", capabilityList);
             K();
             await dud.Lq();
-            await i("accountId", cwb.e());
+            await WriteJsonStringAsync("accountId", cwb.e());
             await H("capabilities", capabilityList, 2);
-            await i("keyName", keyName);
+            await WriteJsonStringAsync("keyName", keyName);
             // Zero or a negative duration leaves the field out of the request entirely.
             if (validDurationInSeconds > 0) await m("validDurationInSeconds", validDurationInSeconds);
             await f("bucketId", bucketId, 2);
@@ -93,9 +93,9 @@ namespace CloudStorage {
             W("b2_create_bucket", request);
             K();
             await dud.Lq();
-            await i("accountId", cwb.e());
-            await i("bucketName", bucketName);
-            await i("bucketType", bucketType);
+            await WriteJsonStringAsync("accountId", cwb.e());
+            await WriteJsonStringAsync("bucketName", bucketName);
+            await WriteJsonStringAsync("bucketType", bucketType);
             await g("bucketInfo", false);
             await dud.LE();
             await T(request.GetText(), 2, dud.r());

@@ -326,7 +326,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         base.K();
 
         await dud.Lq();
-        await base.i("fileId", fileId);
+        await base.WriteJsonStringAsync("fileId", fileId);
 
         await dud.W("partSha1Array");
         await dud.Lr();

@@ -107,12 +107,12 @@ namespace CloudStorage {
 
 		/// <summary>Reads the value at a JSON path into value when it is there (and, with skipNull, not null).</summary>
 		private async Task<bool> a(string path, bool skipNull, TextBuffer2 value) {
-			if (!await l(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
+			if (!await TrySelectAsync(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
 			value.Set(GetResponseText());
 			return true;
 		}
 		private Task<bool> GetKeyPropsAsync(string path, bool skipNull, TextView value) { return a(path, skipNull, value.Buffer); }
-		private Task<bool> HasKeyAsync(string path) { return l(path); }
+		private Task<bool> HasKeyAsync(string path) { return TrySelectAsync(path); }
 		/// <summary>True only while a designer hosts the component.</summary>
 		private bool InDesignerRuntime() { return System.ComponentModel.LicenseManager.UsageMode == System.ComponentModel.LicenseUsageMode.Designtime; }
 

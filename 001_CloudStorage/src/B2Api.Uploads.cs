@@ -76,7 +76,7 @@ namespace CloudStorage
                 {
                     GetResponseText()
                 });
-                bool hasMessage = await l("/json/message");
+                bool hasMessage = await TrySelectAsync("/json/message");
                 if (hasMessage)
                 {
                     if (!pJ())

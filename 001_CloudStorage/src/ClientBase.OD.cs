@@ -14,23 +14,23 @@ namespace CloudStorage {
 		protected internal JsonBodyReader JsonDocument { get { return bodyReader ?? (bodyReader = new JsonBodyReader(ResponseJson)); } }
 
 		/// <summary>True when the response JSON has a value at path; it is then selected.</summary>
-		public Task<bool> l(string path) {
+		public Task<bool> TrySelectAsync(string path) {
 			bool found = ResponseJson.cU(path);
 			if (found) ResponseJson.cY(path);
 			return Task.FromResult(found);
 		}
-		/// <summary>l() of a path under a prefix (an element such as "/json/value/[2]").</summary>
-		public Task<bool> t(string prefix, string path) { return l(prefix + path); }
+		/// <summary>TrySelectAsync() of a path under a prefix (an element such as "/json/value/[2]").</summary>
+		public Task<bool> TrySelectAsync(string prefix, string path) { return TrySelectAsync(prefix + path); }
 		/// <summary>Reads the value at path into target; false (target untouched) when absent.</summary>
 		public async Task<bool> c(string path, TextBuffer2 target) {
-			if (!await l(path)) return false;
+			if (!await TrySelectAsync(path)) return false;
 			target.Set(GetResponseText());
 			return true;
 		}
 		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>
 		public int l(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
 		/// <summary>The selected JSON value as a number.</summary>
-		public int g() { return (int)Z(); }
+		public int GetResponseInt() { return (int)GetResponseLong(); }
 		/// <summary>Drops the parsed response.</summary>
 		public void r() { ResponseJson.r(); }
 		/// <summary>The selected JSON value is null.</summary>

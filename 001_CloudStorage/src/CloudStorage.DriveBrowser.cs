@@ -480,7 +480,7 @@ namespace CloudStorage
 						// The presence test decides the stored link. When "@odata.nextLink"
 						// exists, the value I() returns is stored. Otherwise the empty string is
 						// stored, so callers can test for an empty link to stop paging.
-						awaiter2 = this.owner.l("/json/@odata.nextLink").GetAwaiter();
+						awaiter2 = this.owner.TrySelectAsync("/json/@odata.nextLink").GetAwaiter();
 						if (!awaiter2.IsCompleted)
 						{
 							this.State = (num = 2);

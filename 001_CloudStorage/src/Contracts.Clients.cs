@@ -138,7 +138,7 @@ namespace CloudStorage {
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
 		/// <summary>Writes a JSON string property.</summary>
-		public Task i(string name, string value) {
+		public Task WriteJsonStringAsync(string name, string value) {
 			RequestJson.String(name, value);
 			return Task.FromResult(0);
 		}
@@ -175,9 +175,9 @@ namespace CloudStorage {
 		/// <summary>A body is read for every request but HEAD.</summary>
 		public bool ShouldReadBody() { return GetState() != 3; }
 		public Task StartAsync() { return ConnectAsync(); }
-		public Task WriteStringPropertyAsync(string name, object value) { return i(name, value == null ? "" : value.ToString()); }
+		public Task WriteStringPropertyAsync(string name, object value) { return WriteJsonStringAsync(name, value == null ? "" : value.ToString()); }
 		/// <summary>The number value at the selected JSON path.</summary>
-		public long Z() {
+		public long GetResponseLong() {
 			long value;
 			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
 		}

@@ -19,7 +19,7 @@ namespace CloudStorage
         this.JsonDocument.Load(response.GetText());
         await this.JsonDocument.ParseAsync();
         message.Set("Server Error");
-        if (await this.l("/json/error/code"))
+        if (await this.TrySelectAsync("/json/error/code"))
           message.AppendFormat(" [%s]: ", new object[1]
           {
             (object) this.GetResponseText()

@@ -121,25 +121,25 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       switch(indexB)
       {
         case 0:
-          flagB = await l("/json/@odata.nextLink");
+          flagB = await TrySelectAsync("/json/@odata.nextLink");
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
           U((flagB ? ((ClientBase)this).GetResponseText() : ""));
 
-          flagC = await l("/json/@odata.deltaLink");
+          flagC = await TrySelectAsync("/json/@odata.deltaLink");
 
           g((flagC ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 1:
-          flagD = await l("/json/@odata.nextLink");
+          flagD = await TrySelectAsync("/json/@odata.nextLink");
 
           cf((flagD ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 2:
-          flagE = await l("/json/@odata.nextLink");
+          flagE = await TrySelectAsync("/json/@odata.nextLink");
 
           cU((flagE ? ((ClientBase)this).GetResponseText() : ""));
 
@@ -176,34 +176,34 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
     private async Task ItemPropertiesReader(string itemId, SessionInfo target)
     {
-      if(await t(itemId, "/quota/deleted"))
-      { target.x(Z()); }
-      if(await t(itemId, "/description"))
+      if(await TrySelectAsync(itemId, "/quota/deleted"))
+      { target.x(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/description"))
       { target.I(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/id"))
+      if(await TrySelectAsync(itemId, "/id"))
       { target.M(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/name"))
+      if(await TrySelectAsync(itemId, "/name"))
       { target.H(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/owner/user/id"))
+      if(await TrySelectAsync(itemId, "/owner/user/id"))
       { target.C(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/owner/user/displayName"))
+      if(await TrySelectAsync(itemId, "/owner/user/displayName"))
       { target.K(((ClientBase)this).GetResponseText()); }
       // Group owner values are written to the same fields as user owner values, so when both are
       // present the group values are kept.
-      if(await t(itemId, "/owner/group/id"))
+      if(await TrySelectAsync(itemId, "/owner/group/id"))
       { target.C(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/owner/group/displayName"))
+      if(await TrySelectAsync(itemId, "/owner/group/displayName"))
       { target.K(((ClientBase)this).GetResponseText()); }
-      if(await t(itemId, "/quota/remaining"))
-      { target.a(Z()); }
-      if(await t(itemId, "/quota/state"))
+      if(await TrySelectAsync(itemId, "/quota/remaining"))
+      { target.a(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/quota/state"))
       { target.p(cI(((ClientBase)this).GetResponseText())); }
-      if(await t(itemId, "/quota/total"))
-      { target.T(Z()); }
-      if(await t(itemId, "/driveType"))
+      if(await TrySelectAsync(itemId, "/quota/total"))
+      { target.T(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/driveType"))
       { target.n(cO(((ClientBase)this).GetResponseText())); }
-      if(await t(itemId, "/quota/used"))
-      { target.S(Z()); }
+      if(await TrySelectAsync(itemId, "/quota/used"))
+      { target.S(GetResponseLong()); }
     }
 
 

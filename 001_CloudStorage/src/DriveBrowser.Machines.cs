@@ -57,7 +57,7 @@ namespace CloudStorage {
 						}
 						else
 						{
-							awaiter = Owner.t(ItemId, FieldPaths[step]).GetAwaiter();
+							awaiter = Owner.TrySelectAsync(ItemId, FieldPaths[step]).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								// The step index is stored as the state, so the continuation
@@ -107,7 +107,7 @@ namespace CloudStorage {
 					case 0:
 						hasChildCount = found;
 						if (hasChildCount)
-							Sink.U(Owner.g());
+							Sink.U(Owner.GetResponseInt());
 						break;
 					case 1:
 						hasCreatedTime = found;
@@ -212,7 +212,7 @@ namespace CloudStorage {
 					case 17:
 						hasSize = found;
 						if (hasSize)
-							Sink.Nd(Owner.Z());
+							Sink.Nd(Owner.GetResponseLong());
 						// Step 18 depends on this reference, so step 17 must run first. The
 						// "/file" lookup passes 0 to NT when the key is present and 1 when it is
 						// absent.

@@ -41,7 +41,7 @@ namespace CloudStorage{
 						}
 						else
 						{
-							awaiter = client.t(permissionJsonPath, paths[step]).GetAwaiter();
+							awaiter = client.TrySelectAsync(permissionJsonPath, paths[step]).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								state = step;
@@ -230,7 +230,7 @@ namespace CloudStorage{
 						}
 						else
 						{
-							awaiter = Owner.t(FileId, paths[step]).GetAwaiter();
+							awaiter = Owner.TrySelectAsync(FileId, paths[step]).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								State = step;
@@ -267,7 +267,7 @@ namespace CloudStorage{
 								HasSize = found;
 								// Size is the only value read through Z(); the other paths are
 								// read through I().
-								if (HasSize) { Target.SetPosition(Owner.Z()); }
+								if (HasSize) { Target.SetPosition(Owner.GetResponseLong()); }
 								break;
 						}
 					}

@@ -44,11 +44,11 @@ namespace CloudStorage
 
 			// A response carries either nextPageToken (more pages follow) or newStartPageToken
 			// (last page); the two branches store whichever came back.
-			if (await l("/json/nextPageToken"))
+			if (await TrySelectAsync("/json/nextPageToken"))
 			{
 				g(GetResponseText());
 			}
-			else if (await l("/json/newStartPageToken"))
+			else if (await TrySelectAsync("/json/newStartPageToken"))
 			{
 				SendRequest(GetResponseText());
 			}
@@ -63,37 +63,37 @@ namespace CloudStorage
 			// Each value below is set only if present in the response, so missing properties keep
 			// whatever this call leaves.
 			ecq.K();
-			if (await l("/json/canCreateDrives"))
+			if (await TrySelectAsync("/json/canCreateDrives"))
 			{
 				ecq.p(v());
 			}
-			if (await l("/json/storageQuota/usageInDrive"))
+			if (await TrySelectAsync("/json/storageQuota/usageInDrive"))
 			{
-				ecq.v(Z());
+				ecq.v(GetResponseLong());
 			}
-			if (await l("/json/user/emailAddress"))
+			if (await TrySelectAsync("/json/user/emailAddress"))
 			{
 				ecq.a(GetResponseText());
 			}
-			if (await l("/json/user/displayName"))
+			if (await TrySelectAsync("/json/user/displayName"))
 			{
 				ecq.q(GetResponseText());
 			}
-			if (await l("/json/user/permissionId"))
+			if (await TrySelectAsync("/json/user/permissionId"))
 			{
 				ecq.l(GetResponseText());
 			}
-			if (await l("/json/storageQuota/limit"))
+			if (await TrySelectAsync("/json/storageQuota/limit"))
 			{
-				ecq.D(Z());
+				ecq.D(GetResponseLong());
 			}
-			if (await l("/json/storageQuota/usage"))
+			if (await TrySelectAsync("/json/storageQuota/usage"))
 			{
-				ecq.U(Z());
+				ecq.U(GetResponseLong());
 			}
-			if (await l("/json/storageQuota/usageInDriveTrash"))
+			if (await TrySelectAsync("/json/storageQuota/usageInDriveTrash"))
 			{
-				ecq.o(Z());
+				ecq.o(GetResponseLong());
 			}
 		}
 

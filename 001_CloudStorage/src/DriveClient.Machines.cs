@@ -105,8 +105,8 @@ namespace CloudStorage {
 				c.RequireName(een, "Must specify a folder name when calling this method.");
 				c.K();
 				c.RequestJson.StartObject(null);
-				await c.i("name", een);
-				await c.i("mimeType", "application/vnd.google-apps.folder");
+				await c.WriteJsonStringAsync("name", een);
+				await c.WriteJsonStringAsync("mimeType", "application/vnd.google-apps.folder");
 				if (c.GetLength(f) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, f);
@@ -163,7 +163,7 @@ namespace CloudStorage {
 				c.RequireName(eep, "Must specify a shared drive name when calling this method.");
 				c.K();
 				c.RequestJson.StartObject(null);
-				await c.i("name", eep);
+				await c.WriteJsonStringAsync("name", eep);
 				c.RequestJson.EndObject();
 				c.SetQueryParameter("requestId", c.GetLength(S) > 0 ? S : Guid.NewGuid().ToString());
 				c.SetQueryParameter("fields", "id");
@@ -1262,8 +1262,8 @@ namespace CloudStorage {
 				switch (Source.GetLevel()) {
 					case 1:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.GetText());
-						await c.i("type", type.GetText());
+						await c.WriteJsonStringAsync("role", role.GetText());
+						await c.WriteJsonStringAsync("type", type.GetText());
 						if (type.EqualsIgnoreCase("domain")) await c.f("domain", Source.GetCaption(), 2);
 						else await c.f("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
@@ -1271,7 +1271,7 @@ namespace CloudStorage {
 						break;
 					case 2:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.GetText());
+						await c.WriteJsonStringAsync("role", role.GetText());
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path + "/" + Uri.EscapeDataString(Source.GetNotes()), 7, c.RequestJson.GetOutput());
 						break;

@@ -97,8 +97,8 @@ namespace CloudStorage {
 		private int jS() { return ResolveResumeStatus(); }
 
 		// The answer.
-		private Task<bool> JsonPathExists(string path) { return l(path); }
-		private Task<bool> HasJsonValue(string path, string suffix) { return t(path, suffix); }
+		private Task<bool> JsonPathExists(string path) { return TrySelectAsync(path); }
+		private Task<bool> HasJsonValue(string path, string suffix) { return TrySelectAsync(path, suffix); }
 		private string GetSelectedText() { return GetResponseText(); }
 		private bool ReadBoolValue() { return v(); }
 		private bool HasResponseContent() { return responseTarget.Length() > 0; }

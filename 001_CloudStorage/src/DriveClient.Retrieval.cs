@@ -5,51 +5,51 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	partial class DriveClient : ClientBase, IDriveFileOperations, ICertificateHolder, ICloudClient {
 		  async Task RetrieveItemAsync(string path, UploadRequest record) {
-		    if (await t(path, "/copyRequiresWriterPermission")) {
+		    if (await TrySelectAsync(path, "/copyRequiresWriterPermission")) {
 		      // The stored flag is the inverse of the value read.
 		      record.SetReady(!v());
 		    }
-		    if (await t(path, "/createdTime")) {
+		    if (await TrySelectAsync(path, "/createdTime")) {
 		      record.SetUrl(GetResponseText());
 		    }
-		    if (await t(path, "/description")) {
+		    if (await TrySelectAsync(path, "/description")) {
 		      record.SetMethod(GetResponseText());
 		    }
-		    if (await t(path, "/fullFileExtension")) {
+		    if (await TrySelectAsync(path, "/fullFileExtension")) {
 		      record.SetHeader(GetResponseText());
 		    }
-		    if (await t(path, "/iconLink")) {
+		    if (await TrySelectAsync(path, "/iconLink")) {
 		      record.SetBody(GetResponseText());
 		    }
-		    if (await t(path, "/id")) {
+		    if (await TrySelectAsync(path, "/id")) {
 		      record.SetToken(GetResponseText());
 		    }
-		    if (await t(path, "/md5Checksum")) {
+		    if (await TrySelectAsync(path, "/md5Checksum")) {
 		      record.SetKey(GetResponseText());
 		    }
-		    if (await t(path, "/mimeType")) {
+		    if (await TrySelectAsync(path, "/mimeType")) {
 		      record.SetSecret(GetResponseText());
 		      // The MIME type is compared with the Drive folder type; a result of 0 (a match)
 		      // stores 1, and anything else stores 0.
 		      record.SetRetryCount(CompareNames(record.e(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
 		    }
-		    if (await t(path, "/modifiedTime")) {
+		    if (await TrySelectAsync(path, "/modifiedTime")) {
 		      record.SetRegion(GetResponseText());
 		    }
-		    if (await t(path, "/name")) {
+		    if (await TrySelectAsync(path, "/name")) {
 		      record.SetBucket(GetResponseText());
 		    }
-		    if (await t(path, "/originalFilename")) {
+		    if (await TrySelectAsync(path, "/originalFilename")) {
 		      record.SetPrefix(GetResponseText());
 		    }
 		    // Path positions start at 1, so only the first owner is read.
-		    if (await t(path, "/owners/[1]/displayName")) {
+		    if (await TrySelectAsync(path, "/owners/[1]/displayName")) {
 		      record.SetSuffix(GetResponseText());
 		    }
-		    if (await t(path, "/owners/[1]/emailAddress")) {
+		    if (await TrySelectAsync(path, "/owners/[1]/emailAddress")) {
 		      record.SetLabel(GetResponseText());
 		    }
-		    if (await t(path, "/parents")) {
+		    if (await TrySelectAsync(path, "/parents")) {
 		      TextBuffer2 parentsPath = new TextBuffer2();
 		      parentsPath.Set(path);
 		      parentsPath.Append("/parents");
@@ -63,25 +63,25 @@ namespace CloudStorage {
 		      I(parents, ",", parentsPath);
 		      record.SetNote(parentsPath.GetText());
 		    }
-		    if (await t(path, "/driveId")) {
+		    if (await TrySelectAsync(path, "/driveId")) {
 		      record.SetExtra(GetResponseText());
 		    }
-		    if (await t(path, "/resourceKey")) {
+		    if (await TrySelectAsync(path, "/resourceKey")) {
 		      record.SetTag(GetResponseText());
 		    }
-		    if (await t(path, "/size")) {
-		      record.SetPosition(Z());
+		    if (await TrySelectAsync(path, "/size")) {
+		      record.SetPosition(GetResponseLong());
 		    }
-		    if (await t(path, "/starred")) {
+		    if (await TrySelectAsync(path, "/starred")) {
 		      record.SetPaused(v());
 		    }
-		    if (await t(path, "/trashed")) {
+		    if (await TrySelectAsync(path, "/trashed")) {
 		      record.SetDone(v());
 		    }
-		    if (await t(path, "/viewedByMe")) {
+		    if (await TrySelectAsync(path, "/viewedByMe")) {
 		      record.SetCanceled(v());
 		    }
-		    if (await t(path, "/webViewLink")) {
+		    if (await TrySelectAsync(path, "/webViewLink")) {
 		      record.SetError(GetResponseText());
 		    }
 		  }

@@ -8,7 +8,7 @@ namespace CloudStorage
         public async Task GetMetadataAsync(string path, UploadPlan options) {
             K();
             await JsonBody.BeginObjectAsync();
-            await i("path", path);
+            await WriteJsonStringAsync("path", path);
             await R("include_deleted", ProgressAbsolute);
             await JsonBody.EndObjectAsync();
             await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, JsonBody.ToJson());
@@ -18,8 +18,8 @@ namespace CloudStorage
         public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
             K();
             await JsonBody.BeginObjectAsync();
-            await i("from_path", fromPath);
-            await i("to_path", toPath);
+            await WriteJsonStringAsync("from_path", fromPath);
+            await WriteJsonStringAsync("to_path", toPath);
             await R("autorename", dwh);
             // Both the flag name and the endpoint below depend on allowShared.
             await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
@@ -38,23 +38,23 @@ namespace CloudStorage
                 if (h.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
                 await JsonBody.WriteNameAsync("cursor");
                 await JsonBody.BeginObjectAsync();
-                await i("session_id", h.GetText());
+                await WriteJsonStringAsync("session_id", h.GetText());
                 await m("offset", sinceTicks);
                 await JsonBody.EndObjectAsync();
                 await JsonBody.WriteNameAsync("commit");
                 await JsonBody.BeginObjectAsync();
             };
-            await i("path", folderPath);
+            await WriteJsonStringAsync("path", folderPath);
             // Update mode is sent as an object with a .tag and the revision, while other modes are
             // a plain string.
             if (CompareNames(cursor, @"update") == 0) {
                 await JsonBody.WriteNameAsync("mode");
                 await JsonBody.BeginObjectAsync();
-                await i(".tag", cursor);
-                await i("update", updateRevision.GetText());
+                await WriteJsonStringAsync(".tag", cursor);
+                await WriteJsonStringAsync("update", updateRevision.GetText());
                 await JsonBody.EndObjectAsync();
             } else {
-                await i("mode", cursor);
+                await WriteJsonStringAsync("mode", cursor);
             };
             await R("autorename", dwh);
             await f("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);

@@ -47,11 +47,11 @@ namespace CloudStorage
                         if (cursor.Length() > 0)
                         {
                             url.Append("/continue");
-                            await i("cursor", cursor.GetText());
+                            await WriteJsonStringAsync("cursor", cursor.GetText());
                         }
                         else
                         {
-                            await i("path", path);
+                            await WriteJsonStringAsync("path", path);
                             await ((ClientBase)this).R("recursive", recurseSubfolders);
                             await ((ClientBase)this).R("include_deleted", N);
                             await ((ClientBase)this).R("include_mounted_folders", includeMounted);
@@ -69,8 +69,8 @@ namespace CloudStorage
                         int revisionMode = (listRevisionsMode != 0) ? listRevisionsMode : (IsId(path)) ? 2 : 1;
                         url.Set("https://api.dropboxapi.com/2/files/list_revisions");
                         FormatRevisionsMode(revisionMode, modeText);
-                        await i("path", path);
-                        await i("mode", modeText.GetText());
+                        await WriteJsonStringAsync("path", path);
+                        await WriteJsonStringAsync("mode", modeText.GetText());
                         if (maxRevisionResults > 0)
                         {
                             await f("limit", maxRevisionResults);
@@ -84,21 +84,21 @@ namespace CloudStorage
                         {
                             isContinuation = true;
                             url.Set("https://api.dropboxapi.com/2/files/search/continue_v2");
-                            await i("cursor", searchCursor.GetText());
+                            await WriteJsonStringAsync("cursor", searchCursor.GetText());
                         }
                         else
                         {
                             StringList2 values = new StringList2();
 
                             url.Set("https://api.dropboxapi.com/2/files/search_v2");
-                            await i("query", query);
+                            await WriteJsonStringAsync("query", query);
                             // Search filters go in a nested options object, closed before the
                             // outer body.
                             await JsonBody.WriteNameAsync("options");
                             await JsonBody.BeginObjectAsync();
                             await f("path", path, 2);
                             FormatEntryState(searchMode, modeText);
-                            await i("file_status", modeText.GetText());
+                            await WriteJsonStringAsync("file_status", modeText.GetText());
                             await ((ClientBase)this).R("filename_only", filenameOnly);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
@@ -129,7 +129,7 @@ namespace CloudStorage
             {
                 // Revision listings are single-shot and carry no cursor, so only modes 0, 1 and 3
                 // read has_more and cursors.
-                bool hasMore = await l("/json/has_more");
+                bool hasMore = await TrySelectAsync("/json/has_more");
                 bool morePages = ((hasMore) && (v()));
                 switch (mode)
                 {
@@ -139,7 +139,7 @@ namespace CloudStorage
                         // finished listing.
                         bool pageCursorFound = morePages;
                         if (pageCursorFound)
-                            pageCursorFound = await l("/json/cursor");
+                            pageCursorFound = await TrySelectAsync("/json/cursor");
                         if (pageCursorFound)
                             SetPageCursor(GetResponseText());
                         else
@@ -148,7 +148,7 @@ namespace CloudStorage
                         // arrives, so it is saved only when no more pages remain.
                         bool latestCursorFound = !morePages;
                         if (latestCursorFound)
-                            latestCursorFound = await l("/json/cursor");
+                            latestCursorFound = await TrySelectAsync("/json/cursor");
                         if (latestCursorFound)
                             SetLatestCursor(GetResponseText());
                         else
@@ -157,7 +157,7 @@ namespace CloudStorage
                     case 1:
                         bool continueCursorFound = morePages;
                         if (continueCursorFound)
-                            continueCursorFound = await l("/json/cursor");
+                            continueCursorFound = await TrySelectAsync("/json/cursor");
                         if (continueCursorFound)
                             SetContinueCursor(GetResponseText());
                         else
@@ -166,7 +166,7 @@ namespace CloudStorage
                     case 3:
                         bool searchCursorFound = morePages;
                         if (searchCursorFound)
-                            searchCursorFound = await l("/json/cursor");
+                            searchCursorFound = await TrySelectAsync("/json/cursor");
                         if (searchCursorFound)
                             SetSearchCursor(GetResponseText());
                         else

@@ -7,7 +7,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   internal virtual async System.Threading.Tasks.Task LoadMetadataAsync(string path, UploadPlan entry) {
     TextBuffer2 buffer = new TextBuffer2();
     bool isFile = true;
-    if (await t(path, "/.tag") != false) {
+    if (await TrySelectAsync(path, "/.tag") != false) {
       buffer.Set(GetResponseText());
       entry.SetFinished(buffer.EqualsIgnoreCase("deleted"));
       isFile = !buffer.EqualsIgnoreCase("folder");
@@ -16,31 +16,31 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // Attempts records the item type: 0 for a file, 1 for a folder. An entry with no ".tag" is
     // treated as a file.
     entry.SetAttempts(isFile ? 0 : 1);
-    if (await t(path, "/name") != false) entry.SetSuffix(GetResponseText());
-    if (await t(path, "/path_lower") != false) entry.SetBody(GetResponseText());
+    if (await TrySelectAsync(path, "/name") != false) entry.SetSuffix(GetResponseText());
+    if (await TrySelectAsync(path, "/path_lower") != false) entry.SetBody(GetResponseText());
 
     // When U() holds, the remaining fields (id, sharing, dates, size) are not read.
     if (entry.U()) return;
 
-    if (await t(path, "/id") != false) entry.SetFolder(GetResponseText());
+    if (await TrySelectAsync(path, "/id") != false) entry.SetFolder(GetResponseText());
 
     entry.SetIndex(0);
-    if (await t(path, "/sharing_info") != false) {
+    if (await TrySelectAsync(path, "/sharing_info") != false) {
       // Sharing levels are checked in priority order: traverse-only (2), then no-access (3), then
       // read-only (1). Only folders can get 2 or 3, and 0 is kept when none applies.
       bool flag = !isFile;
       if (flag)
-        flag = await t(path, "/sharing_info/traverse_only");
+        flag = await TrySelectAsync(path, "/sharing_info/traverse_only");
       if (flag && v()) {
         entry.SetIndex(2);
       } else {
         flag = !isFile;
         if (flag)
-          flag = await t(path, "/sharing_info/no_access");
+          flag = await TrySelectAsync(path, "/sharing_info/no_access");
         if (flag && v()) {
           entry.SetIndex(3);
         } else {
-          if (await t(path, "/sharing_info/read_only") != false &&
+          if (await TrySelectAsync(path, "/sharing_info/read_only") != false &&
           v())
             entry.SetIndex(1);
         }
@@ -48,23 +48,23 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
       flag = !isFile;
       if (flag)
-        flag = await t(path, "/sharing_info/shared_folder_id");
+        flag = await TrySelectAsync(path, "/sharing_info/shared_folder_id");
       if (flag)
         entry.SetLink(GetResponseText());
-      if (await t(path, "/sharing_info/parent_shared_folder_id") != false)
+      if (await TrySelectAsync(path, "/sharing_info/parent_shared_folder_id") != false)
         entry.SetFormat(GetResponseText());
     }
 
     if (isFile) {
-      if (await t(path, "/client_modified") != false)
+      if (await TrySelectAsync(path, "/client_modified") != false)
         entry.SetTitle(f(GetResponseText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
-      if (await t(path, "/export_info/export_as") != false)
+      if (await TrySelectAsync(path, "/export_info/export_as") != false)
         entry.SetKind(GetResponseText());
-      if (await t(path, "/content_hash") != false)
+      if (await TrySelectAsync(path, "/content_hash") != false)
         entry.SetDescription(GetResponseText());
-      if (await t(path, "/server_modified") != false)
+      if (await TrySelectAsync(path, "/server_modified") != false)
         entry.SetPrefix(f(GetResponseText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
-      if (await t(path, "/rev") != false) {
+      if (await TrySelectAsync(path, "/rev") != false) {
         buffer.Set("rev:");
         buffer.Append(GetResponseText());
         // Only a non-empty rev is stored: the buffer already holds the four characters of "rev:",
@@ -72,8 +72,8 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
         if (buffer.Length() > 4)
           entry.SetFooter(buffer.GetText());
       }
-      if (await t(path, "/size") != false)
-        entry.SetSize(Z());
+      if (await TrySelectAsync(path, "/size") != false)
+        entry.SetSize(GetResponseLong());
     }
   }
 
@@ -93,24 +93,24 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   }
 
   private async System.Threading.Tasks.Task LoadSharedLinkAsync(string path, ChunkInfo link) {
-    if (await t(path, "/.tag") == false)
+    if (await TrySelectAsync(path, "/.tag") == false)
       throw new ApiException(600, "Cannot parse shared link.");
     link.SetChunkIndex(CompareNames("file", GetResponseText()) == 0 ? 0 : 1);
 
-    if (await t(path, "/link_permissions/can_revoke") != false)
+    if (await TrySelectAsync(path, "/link_permissions/can_revoke") != false)
       link.SetIsLast(v());
 
-    if (await t(path, "/expires") != false)
+    if (await TrySelectAsync(path, "/expires") != false)
       link.SetName(GetResponseText());
-    if (await t(path, "/id") != false)
+    if (await TrySelectAsync(path, "/id") != false)
       link.SetHash(GetResponseText());
-    if (await t(path, "/name") != false)
+    if (await TrySelectAsync(path, "/name") != false)
       link.SetMime(GetResponseText());
-    if (await t(path, "/path_lower") != false)
+    if (await TrySelectAsync(path, "/path_lower") != false)
       link.SetChecksum(GetResponseText());
-    if (await t(path, "/url") != false)
+    if (await TrySelectAsync(path, "/url") != false)
       link.SetLocation(GetResponseText());
-    if (await t(path, "/link_permissions/resolved_visibility/.tag") != false)
+    if (await TrySelectAsync(path, "/link_permissions/resolved_visibility/.tag") != false)
       link.SetChunkCount(ParseVisibility(GetResponseText()));
   }
 

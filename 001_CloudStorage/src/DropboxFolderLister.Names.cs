@@ -64,13 +64,13 @@ namespace CloudStorage {
 		private bool ReadBool() { return S(); }
 		private string ReadText() { return GetResponseText(); }
 		private string GetText() { return GetResponseText(); }
-		private long GetLong() { return Z(); }
+		private long GetLong() { return GetResponseLong(); }
 		private int ChildCount() { return C(); }
 		private int Compare(string a, string b) { return CompareNames(a, b); }
 		private int LengthOf(string value) { return GetLength(value); }
-		private Task<bool> HasPathAsync(string path) { return l(path); }
-		private Task<bool> SelectPathAsync(string path) { return l(path); }
-		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task<bool> HasPathAsync(string path) { return TrySelectAsync(path); }
+		private Task<bool> SelectPathAsync(string path) { return TrySelectAsync(path); }
+		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteIntAsync(string name, int value) { return f(name, value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
 		private new bool eZ(string value) { return GetLength(value) > 0 && IsValidPath(value); }

@@ -11,7 +11,7 @@ namespace CloudStorage
 			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
 			base.K();
 			await JsonBody.BeginObjectAsync();
-			await i("path", request.GetText());
+			await WriteJsonStringAsync("path", request.GetText());
 			await f("parent_rev", updateRevision.GetText(), 2);
 			await JsonBody.EndObjectAsync();
 			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
@@ -31,17 +31,17 @@ namespace CloudStorage
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
 			base.K();
 			await JsonBody.BeginObjectAsync();
-			await i("path", request.GetText());
+			await WriteJsonStringAsync("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
 			// which is the get_thumbnail case below.
 			if (!isFolder && downloadType == 1)
 			{
 				FormatThumbnailFormat(thumbnailFormat, request);
-				await i("format", request.GetText());
+				await WriteJsonStringAsync("format", request.GetText());
 				FormatThumbnailMode(thumbnailMode, request);
-				await i("mode", request.GetText());
+				await WriteJsonStringAsync("mode", request.GetText());
 				FormatThumbnailSize(thumbnailSize, request);
-				await i("size", request.GetText());
+				await WriteJsonStringAsync("size", request.GetText());
 			}
 			await JsonBody.EndObjectAsync();
 			// Content endpoints take their JSON in the "arg" header, so it is set before the
@@ -121,7 +121,7 @@ namespace CloudStorage
 			url.Append("/get_latest_cursor");
 			base.K();
 			await JsonBody.BeginObjectAsync();
-			await i("path", request.GetText());
+			await WriteJsonStringAsync("path", request.GetText());
 			await base.R("recursive", recurseSubfolders);
 			await base.R("include_deleted", N);
 			await base.R("include_mounted_folders", includeMounted);
@@ -129,7 +129,7 @@ namespace CloudStorage
 				await f("limit", maxResults);
 			await JsonBody.EndObjectAsync();
 			await T(url.GetText(), 2, JsonBody.ToJson());
-			bool hasCursor = await l("/json/cursor");
+			bool hasCursor = await TrySelectAsync("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
 			SetLatestCursor(hasCursor ? GetResponseText() : "");
 		}

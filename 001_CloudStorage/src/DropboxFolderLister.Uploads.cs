@@ -48,7 +48,7 @@ namespace CloudStorage
 			// Only the starting request passes true for isLast; appended chunks pass false.
 			await SendChunkAsync((isNewSession ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2"), 2, chunk.GetBytes(), chunk.GetLength(), isNewSession);
 			if (isNewSession) {
-				bool hasSessionId = await l("/json/session_id");
+				bool hasSessionId = await TrySelectAsync("/json/session_id");
 				if (!(hasSessionId)) {
 					// A start reply without a session id leaves nothing to append to, so it is
 					// raised as a service error instead of retrying with no cursor.
@@ -77,11 +77,11 @@ namespace CloudStorage
 				log.Format("Server Error [%s]", GetResponseText());
 				// A user-facing message is preferred; the error summary is only used when none is
 				// present.
-				bool isUserMessage = await l("/json/user_message");
+				bool isUserMessage = await TrySelectAsync("/json/user_message");
 				if (isUserMessage) {
 					log.AppendFormat(": %s", GetResponseText());
 				} else {
-					bool hasSummary = await l("/json/error_summary");
+					bool hasSummary = await TrySelectAsync("/json/error_summary");
 					if (hasSummary) {
 						log.AppendFormat(": %s", GetResponseText());
 						log.Append('.');

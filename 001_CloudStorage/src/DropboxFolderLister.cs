@@ -716,7 +716,7 @@ namespace CloudStorage {
             ((ClientBase)this.owner).K();
             return this.owner.JsonBody.BeginObjectAsync();
           case 2:
-            return this.owner.i("path", this.pathRequest.GetText());
+            return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
@@ -813,7 +813,7 @@ namespace CloudStorage {
             ((ClientBase)this.owner).K();
             return this.owner.JsonBody.BeginObjectAsync();
           case 1:
-            return this.owner.i("path", this.linkRequest.GetText());
+            return this.owner.WriteJsonStringAsync("path", this.linkRequest.GetText());
           case 2:
             return this.owner.JsonBody.WriteNameAsync("settings");
           case 3:
@@ -822,7 +822,7 @@ namespace CloudStorage {
             // linkRequest is reused. Its path is consumed in step 1, and steps 4 and 5 refill it
             // before it is read again.
             this.owner.WriteSharingPolicy(this.owner.createLinkVisibility, this.linkRequest);
-            return this.owner.i("requested_visibility", this.linkRequest.GetText());
+            return this.owner.WriteJsonStringAsync("requested_visibility", this.linkRequest.GetText());
           case 5:
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.

@@ -20,7 +20,7 @@ namespace CloudStorage {
 			if (await t(ItemId, "DisplayName")) Record.a(GetResponseText());
 			if (await t(ItemId, "Path")) Record.T(GetResponseText());
 			if (await t(ItemId, "ItemType")) Record.S(py(GetResponseText()));
-			if (await t(ItemId, "Size")) Record.n(Z());
+			if (await t(ItemId, "Size")) Record.n(GetResponseLong());
 			if (await t(ItemId, "ParentID")) Record.p(GetResponseText());
 		}
 

@@ -33,7 +33,7 @@ namespace CloudStorage
       if (await t(itemId, "odata.type"))
         item.S(ParseItemType(GetResponseText()));
       if (await t(itemId, "FileSizeBytes"))
-        item.n(Z());
+        item.n(GetResponseLong());
 
       // The parent Id is read under a key built from itemId followed by "Parent/", not directly
       // under itemId.
@@ -77,14 +77,14 @@ namespace CloudStorage
         link.U(v());
 
       if (await t(itemId, "MaxDownloads"))
-        link.e(Z());
+        link.e(GetResponseLong());
 
       // This key is a nested path under itemId rather than a top-level entry.
       if (await t(itemId, "Settings/NotifyOnUse"))
         link.T(v());
 
       if (await t(itemId, "TotalDownloads"))
-        link.K(Z());
+        link.K(GetResponseLong());
     }
 
     /// <summary>

@@ -119,7 +119,7 @@ namespace CloudStorage {
       await LoadEntries(Mode == 3 ? FolderId : "");
       switch (Mode) {
         case 0:
-          bool HasMoreResult = await l("/json/next_marker"
+          bool HasMoreResult = await TrySelectAsync("/json/next_marker"
             );
           // Stores the next marker when one is present and pJ() is false; otherwise stores an
           // empty string, which ends marker paging.
@@ -143,64 +143,64 @@ namespace CloudStorage {
     /// leave the sink untouched.
     /// </summary>
     internal async Task LoadUserInfo(IUserInfoSink Sink) {
-      bool HasAddress = await l("/json/address");
+      bool HasAddress = await TrySelectAsync("/json/address");
       if (HasAddress) {
         Sink.U(((ClientBase)this).GetResponseText());
       }
-      bool HasCreatedAt = await l("/json/created_at");
+      bool HasCreatedAt = await TrySelectAsync("/json/created_at");
       if (HasCreatedAt) {
         Sink.b(((ClientBase)this).GetResponseText());
       }
-      bool HasLogin = await l("/json/login");
+      bool HasLogin = await TrySelectAsync("/json/login");
       if (HasLogin) {
         Sink.T(((ClientBase)this).GetResponseText());
       }
-      bool HasEnterpriseId = await l("/json/enterprise/id");
+      bool HasEnterpriseId = await TrySelectAsync("/json/enterprise/id");
       if (HasEnterpriseId) {
         Sink.l(((ClientBase)this).GetResponseText());
       }
-      bool HasId = await l("/json/id");
+      bool HasId = await TrySelectAsync("/json/id");
       if (HasId) {
         Sink.r(((ClientBase)this).GetResponseText());
       }
-      bool HasMaxUploadSize = await l("/json/max_upload_size");
+      bool HasMaxUploadSize = await TrySelectAsync("/json/max_upload_size");
       if (HasMaxUploadSize) {
-        Sink.v(((ClientBase)this).Z());
+        Sink.v(((ClientBase)this).GetResponseLong());
       }
-      bool HasModifiedAt = await l("/json/modified_at");
+      bool HasModifiedAt = await TrySelectAsync("/json/modified_at");
       if (HasModifiedAt) {
         Sink.I(((ClientBase)this).GetResponseText());
       }
-      bool HasName = await l("/json/name");
+      bool HasName = await TrySelectAsync("/json/name");
       if (HasName) {
         Sink.a(((ClientBase)this).GetResponseText());
       }
-      bool HasPhone = await l("/json/phone");
+      bool HasPhone = await TrySelectAsync("/json/phone");
       if (HasPhone) {
         Sink.x(((ClientBase)this).GetResponseText());
       }
-      bool HasRole = await l("/json/role");
+      bool HasRole = await TrySelectAsync("/json/role");
       if (HasRole) {
         Sink.W(GetAdminRole(((ClientBase)this).GetResponseText()));
       }
-      bool HasStatus = await l("/json/status");
+      bool HasStatus = await TrySelectAsync("/json/status");
       if (HasStatus) {
         Sink.H(GetDeleteRestriction(((ClientBase)this).GetResponseText()));
       }
-      bool HasTags = await l("/json/my_tags");
+      bool HasTags = await TrySelectAsync("/json/my_tags");
       if (HasTags) {
         StringList2 TagList = new StringList2();
         M(TagList);
         WriteJoinedValues(TagList, ",", tempBuilder2);
         Sink.K(tempBuilder2.GetText());
       }
-      bool HasSpaceAmount = await l("/json/space_amount");
+      bool HasSpaceAmount = await TrySelectAsync("/json/space_amount");
       if (HasSpaceAmount) {
-        Sink.Y(((ClientBase)this).Z());
+        Sink.Y(((ClientBase)this).GetResponseLong());
       }
-      bool HasSpaceUsed = await l("/json/space_used");
+      bool HasSpaceUsed = await TrySelectAsync("/json/space_used");
       if (HasSpaceUsed) {
-        Sink.J(((ClientBase)this).Z());
+        Sink.J(((ClientBase)this).GetResponseLong());
       }
     }
     internal async Task LoadEntries(System.String FolderId) {

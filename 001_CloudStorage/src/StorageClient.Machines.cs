@@ -172,7 +172,7 @@ namespace CloudStorage
                             }
                             // The session-create endpoint expects "file_name" while the single
                             // upload attributes use "name".
-                            if (Suspend(Owner.i(IsChunked ? "file_name" : "name", Request.bR()), 2, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonStringAsync(IsChunked ? "file_name" : "name", Request.bR()), 2, ref state, ref step)) return false;
                             break;
                         case 2:
                             Resume(ref state);
@@ -197,7 +197,7 @@ namespace CloudStorage
                             }
                             // For a new session the folder id sits at the top level of the body
                             // rather than in a nested parent object.
-                            if (Suspend(Owner.i("folder_id", Owner.StripResourcePrefix(Request.bn())), 4, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonStringAsync("folder_id", Owner.StripResourcePrefix(Request.bn())), 4, ref state, ref step)) return false;
                             break;
                         case 4:
                             Resume(ref state);
@@ -227,7 +227,7 @@ namespace CloudStorage
                             break;
                         case 8:
                             Resume(ref state);
-                            if (Suspend(Owner.i("id", Owner.StripResourcePrefix(Request.bn())), 9, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonStringAsync("id", Owner.StripResourcePrefix(Request.bn())), 9, ref state, ref step)) return false;
                             break;
                         case 9:
                             Resume(ref state);
@@ -332,7 +332,7 @@ namespace CloudStorage
                             break;
                         case 17:
                             Resume(ref state);
-                            if (Suspend(Owner.i("content_modified_at", Owner.clientModifiedTime.GetText()), 18, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonStringAsync("content_modified_at", Owner.clientModifiedTime.GetText()), 18, ref state, ref step)) return false;
                             break;
                         case 18:
                             Resume(ref state);
@@ -524,7 +524,7 @@ namespace CloudStorage
                         Awaiter = default(TaskAwaiter);
                         State = state = -1;
                         sent.GetResult();
-                        TaskAwaiter<bool> sizeAwaiter = Owner.l("/json/size").GetAwaiter();
+                        TaskAwaiter<bool> sizeAwaiter = Owner.TrySelectAsync("/json/size").GetAwaiter();
                         BoolAwaiter = sizeAwaiter;
                         if (!sizeAwaiter.IsCompleted)
                         {
@@ -538,7 +538,7 @@ namespace CloudStorage
                     BoolAwaiter = default(TaskAwaiter<bool>);
                     State = state = -1;
                     Exists = found.GetResult();
-                    if (Exists) Size = Owner.Z();
+                    if (Exists) Size = Owner.GetResponseLong();
                 }
                 catch (ApiException exception)
                 {

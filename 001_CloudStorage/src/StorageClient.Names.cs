@@ -56,15 +56,15 @@ namespace CloudStorage {
 		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
 		private void ResetResponse() { r(); }
 		private string GetNodeValue() { return GetResponseText(); }
-		private Task<bool> HasNodeAsync(string path) { return l(path); }
-		private Task<bool> HasJsonValueAsync(string path) { return l(path); }
+		private Task<bool> HasNodeAsync(string path) { return TrySelectAsync(path); }
+		private Task<bool> HasJsonValueAsync(string path) { return TrySelectAsync(path); }
 		/// <summary>True when the value at path is there and is a whole number; it is then selected.</summary>
 		private async Task<bool> HasJsonIntegerAsync(string path) {
-			if (!await l(path)) return false;
+			if (!await TrySelectAsync(path)) return false;
 			long number;
 			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
 		}
-		private int GetJsonInt() { return g(); }
+		private int GetJsonInt() { return GetResponseInt(); }
 		private void SelectJsonPath(string path) { SelectPath(path); }
 		/// <summary>Selects sub under prefix of the response.</summary>
 		private void Q(string prefix, string sub) { SelectPath(prefix + sub); }
@@ -76,8 +76,8 @@ namespace CloudStorage {
 		private Task ReadResponseAsync(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
 		private Task TransferAsync(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
 		private Task SendRequestAsync(string url, int method, string body) { return T(url, method, body); }
-		private Task WritePropertyAsync(string name, string value) { return i(name, value); }
-		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task WritePropertyAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
+		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }
 		private Task WriteValuePropertyAsync(string name, string value, int type) { return f(name, value, type); }
 		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }

@@ -10,11 +10,11 @@ jy(folderName, "FolderName must be specified when calling this method.");
 this.ValidateParameter("ParentId", parentId, false, true, true);
 K();
 await this.JsonBody.BeginObjectAsync();
-await i("name", folderName);
+await WriteJsonStringAsync("name", folderName);
 await this.JsonBody.WriteNameAsync("parent");
 await this.JsonBody.BeginObjectAsync();
 // An empty parent ID falls back to "d:0".
-await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
+await WriteJsonStringAsync("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.JsonBody.EndObjectAsync();
 await this.JsonBody.EndObjectAsync();
 await this.T("https://api.box.com/2.0/folders", 2, this.JsonBody.ToJson());
@@ -34,7 +34,7 @@ await this.JsonBody.BeginObjectAsync();
 await this.f("name", name, 2);
 await this.JsonBody.WriteNameAsync("parent");
 await this.JsonBody.BeginObjectAsync();
-await i("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
+await WriteJsonStringAsync("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.JsonBody.EndObjectAsync();
 // Only files send a version; for folders the value is empty.
 await this.f("version", hasFile ? this.versionId.GetText() : "", 2);

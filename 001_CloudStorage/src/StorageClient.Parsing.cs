@@ -24,42 +24,42 @@ namespace CloudStorage {
 				}
 				item.ps(1);
 			}
-			if (await this.t(prefix, "/content_created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_created_at") && !this.pJ())
 			{
 				item.p(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/content_modified_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_modified_at") && !this.pJ())
 			{
 				item.v(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/created_by/login"))
+			if (await this.TrySelectAsync(prefix, "/created_by/login"))
 			{
 				item.a(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/created_at") && !this.pJ())
 			{
 				item.q(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/description"))
+			if (await this.TrySelectAsync(prefix, "/description"))
 			{
 				item.l(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/etag") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/etag") && !this.pJ())
 			{
 				item.D(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/expires_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/expires_at") && !this.pJ())
 			{
 				item.U(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/sha1"))
+			if (await this.TrySelectAsync(prefix, "/sha1"))
 			{
 				item.o(base.GetResponseText());
 			}
 			// For a file_version, the raw id goes to py. Otherwise it goes through
 			// BuildResourceId, whose flag depends on item.bl(). This step must therefore stay
 			// after the type step.
-			if (await this.t(prefix, "/id"))
+			if (await this.TrySelectAsync(prefix, "/id"))
 			{
 				if (buffer.EqualsIgnoreCase("file_version"))
 				{
@@ -70,85 +70,85 @@ namespace CloudStorage {
 					item.F(this.BuildResourceId(base.GetResponseText(), item.bl() == 0));
 				}
 			}
-			if (await this.t(prefix, "/modified_by/login"))
+			if (await this.TrySelectAsync(prefix, "/modified_by/login"))
 			{
 				item.T(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/modified_at"))
+			if (await this.TrySelectAsync(prefix, "/modified_at"))
 			{
 				item.e(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/name"))
+			if (await this.TrySelectAsync(prefix, "/name"))
 			{
 				item.Z(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/owned_by/login"))
+			if (await this.TrySelectAsync(prefix, "/owned_by/login"))
 			{
 				item.pm(base.GetResponseText());
 			}
 			// The parent id is always built with the file flag set to false.
-			if (await this.t(prefix, "/parent/id"))
+			if (await this.TrySelectAsync(prefix, "/parent/id"))
 			{
 				item.pp(this.BuildResourceId(base.GetResponseText(), false));
 			}
-			if (await this.t(prefix, "/purged_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/purged_at") && !this.pJ())
 			{
 				item.pv(base.GetResponseText());
 			}
 			// The shared-link fields below are read only when this outer check passes.
-			if (await this.t(prefix, "/shared_link") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/shared_link") && !this.pJ())
 			{
-				if (await this.t(prefix, "/shared_link/url"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/url"))
 				{
 					item.pc(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/effective_access"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/effective_access"))
 				{
 					item.pa(this.GetCollaborationRole(base.GetResponseText()));
 				}
-				if (await this.t(prefix, "/shared_link/permissions/can_download"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/permissions/can_download"))
 				{
 					item.pj(base.v());
 				}
-				if (await this.t(prefix, "/shared_link/download_url") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/download_url") && !this.pJ())
 				{
 					item.pN(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/unshared_at") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/unshared_at") && !this.pJ())
 				{
 					item.pR(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/is_password_enabled"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/is_password_enabled"))
 				{
 					item.pq(base.v());
 				}
 			}
-			if (await this.t(prefix, "/size"))
+			if (await this.TrySelectAsync(prefix, "/size"))
 			{
-				item.pl(base.Z());
+				item.pl(base.GetResponseLong());
 			}
-			if (await this.t(prefix, "/sync_state"))
+			if (await this.TrySelectAsync(prefix, "/sync_state"))
 			{
 				item.pD(this.GetSyncState(base.GetResponseText()));
 			}
-			if (await this.t(prefix, "/tags"))
+			if (await this.TrySelectAsync(prefix, "/tags"))
 			{
 				StringList2 tags = new StringList2();
 				this.M(tags);
 				this.WriteJoinedValues(tags, ",", buffer);
 				item.pw(buffer.GetText());
 			}
-			if (await this.t(prefix, "/item_status"))
+			if (await this.TrySelectAsync(prefix, "/item_status"))
 			{
 				item.pU(CompareNames("active", base.GetResponseText()) != 0);
 			}
-			if (await this.t(prefix, "/trashed_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/trashed_at") && !this.pJ())
 			{
 				item.pi(base.GetResponseText());
 			}
 			// This runs last, so its value replaces any value stored by the file_version /id step
 			// above.
-			if (await this.t(prefix, "/file_version/id"))
+			if (await this.TrySelectAsync(prefix, "/file_version/id"))
 			{
 				item.py(base.GetResponseText());
 			}
@@ -160,11 +160,11 @@ namespace CloudStorage {
 		/// </summary>
 		protected async Task<string> ParseResourceIdAsync(bool isFile)
 		{
-			if (await this.l("/json/id"))
+			if (await this.TrySelectAsync("/json/id"))
 			{
 				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}
-			if (await this.t("/json/entries", "/[1]/id"))
+			if (await this.TrySelectAsync("/json/entries", "/[1]/id"))
 			{
 				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}

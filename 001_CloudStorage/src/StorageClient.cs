@@ -460,11 +460,11 @@ namespace CloudStorage
             this.SelectPath("/json/session_expires_at");
             sessionExpiresAt.Set(base.GetResponseText());
             this.SelectPath("/json/part_size");
-            FragmentBufferSize = g();
+            FragmentBufferSize = GetResponseInt();
             this.SelectPath("/json/num_parts_processed");
             // StartByte depends on FragmentBufferSize, so part_size must be read before this line.
             // For example, a part size of 1000 with 3 parts processed resumes at byte 3000.
-            StartByte = FragmentBufferSize * base.Z();
+            StartByte = FragmentBufferSize * base.GetResponseLong();
         }
 
         private string BuildResourceId(string id, bool isFile)

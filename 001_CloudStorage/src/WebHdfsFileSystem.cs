@@ -507,32 +507,32 @@ namespace CloudStorage
 		}
 
 		private async Task FillContentSummaryAsync(ContentSummary summary) {
-			if (await l("/json/ContentSummary/directoryCount")) {
-				summary.J(Z());
+			if (await TrySelectAsync("/json/ContentSummary/directoryCount")) {
+				summary.J(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/fileCount")) {
-				summary.C(Z());
+			if (await TrySelectAsync("/json/ContentSummary/fileCount")) {
+				summary.C(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/quota")) {
-				summary.q(Z());
+			if (await TrySelectAsync("/json/ContentSummary/quota")) {
+				summary.q(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/length")) {
-				summary.D(Z());
+			if (await TrySelectAsync("/json/ContentSummary/length")) {
+				summary.D(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/spaceQuota")) {
-				summary.r(Z());
+			if (await TrySelectAsync("/json/ContentSummary/spaceQuota")) {
+				summary.r(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/spaceConsumed")) {
-				summary.e(Z());
+			if (await TrySelectAsync("/json/ContentSummary/spaceConsumed")) {
+				summary.e(GetResponseLong());
 			}
 
 			String typeQuotaPath = "/json/ContentSummary/typeQuota";
-			if (await l(typeQuotaPath))
+			if (await TrySelectAsync(typeQuotaPath))
 			{
 				int count = C();
 				int index = 1;
@@ -542,9 +542,9 @@ namespace CloudStorage
 					X(typeQuotaPath, index);
 					item.Set(GetResponseText());
 					q(typeQuotaPath, index, "/quota");
-					long quota = Z();
+					long quota = GetResponseLong();
 					q(typeQuotaPath, index, "/consumed");
-					long consumed = Z();
+					long consumed = GetResponseLong();
 
 					summary.R(quota, item.GetText(), consumed);
 
@@ -589,54 +589,54 @@ namespace CloudStorage
 		}
 
 		private async Task FillFileStatusAsync(String jsonPath, FileStatus status) {
-			if (await t(jsonPath, "/accessTime")) {
-				status.e(Z());
+			if (await TrySelectAsync(jsonPath, "/accessTime")) {
+				status.e(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/blockSize")) {
-				status.K(Z());
+			if (await TrySelectAsync(jsonPath, "/blockSize")) {
+				status.K(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/childrenNum")) {
-				status.p(Z());
+			if (await TrySelectAsync(jsonPath, "/childrenNum")) {
+				status.p(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/group")) {
+			if (await TrySelectAsync(jsonPath, "/group")) {
 				status.C(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/modificationTime")) {
-				status.T(Z());
+			if (await TrySelectAsync(jsonPath, "/modificationTime")) {
+				status.T(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/pathSuffix")) {
+			if (await TrySelectAsync(jsonPath, "/pathSuffix")) {
 				TextBuffer2 suffix = new TextBuffer2();
 
 				suffix.Set(GetResponseText());
 				status.H(suffix.GetText());
 			}
 
-			if (await t(jsonPath, "/owner")) {
+			if (await TrySelectAsync(jsonPath, "/owner")) {
 				status.r(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/permission")) {
+			if (await TrySelectAsync(jsonPath, "/permission")) {
 				status.U(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/replication")) {
-				status.S(g());
+			if (await TrySelectAsync(jsonPath, "/replication")) {
+				status.S(GetResponseInt());
 			}
 
-			if (await t(jsonPath, "/length")) {
-				status.q(Z());
+			if (await TrySelectAsync(jsonPath, "/length")) {
+				status.q(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/symlink")) {
+			if (await TrySelectAsync(jsonPath, "/symlink")) {
 				status.Z(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/type")) {
+			if (await TrySelectAsync(jsonPath, "/type")) {
 				if (p("DIRECTORY", GetResponseText()) == 0) {
 					status.eX(1);
 				}
@@ -839,7 +839,7 @@ namespace CloudStorage
 				await JsonDocument.ParseAsync();
 				JsonDocument.SelectPath("/json/RemoteException/exception");
 				message.Format("Server Error [%s]", GetResponseText());
-				if (await l("/json/RemoteException/message")) {
+				if (await TrySelectAsync("/json/RemoteException/message")) {
 					message.Append(": ");
 					message.Append(GetResponseText());
 				}
