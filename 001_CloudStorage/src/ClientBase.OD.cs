@@ -38,25 +38,7 @@ namespace CloudStorage {
 		/// <summary>The selected JSON value is true.</summary>
 		public new bool v() { return S(); }
 
-		/// <summary>Adds a query parameter of the next request.</summary>
-		public void jR(string name, string value) { AddHeader(name, value); }
-		public void jI(string name, int value) { AddHeaderInt(name, value); }
-		/// <summary>Sends a request (method code, body text) and reads its answer.</summary>
-		public Task T(string url, int method, string body) { return SendCommandAsync(url, method, body); }
-		public Task p(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
-		/// <summary>Where the response body goes (download stream or local file), with no progress.</summary>
-		public void U(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
-		/// <summary>Reads the response body into data (or the local file).</summary>
-		public Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
-		/// <summary>The response text.</summary>
-		public void ce(TextBuffer2 output) { ReadBodyText(output); }
-		/// <summary>Hands the response text to the body step (JSON into the reader).</summary>
-		public Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }
-		/// <summary>A required argument: error 202 (604 with invalidConfig) when empty.</summary>
-		public void jy(string value, string message) { CheckNotEmpty(value, message); }
-		public void W(string value, string message, bool invalidConfig) { ThrowIfEmpty(value, message, invalidConfig); }
 		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
-		public string IR() { return GetAuthorization(); }
 		public void ce(string value) { ((HttpRequestSender)this).GB(value); }
 		/// <summary>The request body: count bytes of data from offset.</summary>
 		public void x(byte[] data, int offset, int count) {

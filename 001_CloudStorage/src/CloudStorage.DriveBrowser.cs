@@ -184,7 +184,7 @@ namespace CloudStorage
 							this.request = new TextBuffer2();
 							this.options = new SessionInfo();
 							this.owner.ct(this.request);
-							awaiter = this.owner.T(this.request.GetText(), 1, "").GetAwaiter();
+							awaiter = this.owner.SendCommandAsync(this.request.GetText(), 1, "").GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -445,10 +445,10 @@ namespace CloudStorage
 									// value leaves the page size to the service.
 									if (this.owner.eof > 0)
 									{
-										this.owner.jI("$top", this.owner.eof);
+										this.owner.AddHeaderInt("$top", this.owner.eof);
 									}
 								}
-								awaiter = this.owner.T(this.urlBuilder.GetText(), 1, "").GetAwaiter();
+								awaiter = this.owner.SendCommandAsync(this.urlBuilder.GetText(), 1, "").GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 0);
@@ -577,7 +577,7 @@ namespace CloudStorage
 					if (num != 0)
 					{
 						this.owner.II();
-						this.owner.W(this.parentId, "ParentId must be specified when calling this method.", true);
+						this.owner.ThrowIfEmpty(this.parentId, "ParentId must be specified when calling this method.", true);
 						awaiter = this.owner.f(this.parentId, "", false).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
@@ -677,7 +677,7 @@ namespace CloudStorage
 										// jy checks that j is set before the flags are raised. A
 										// missing URL fails with this message and leaves eov, eox
 										// and eow as they were.
-										this.owner.jy(this.owner.j.GetText(), "CopyStatusURL must be set before calling this method.");
+										this.owner.CheckNotEmpty(this.owner.j.GetText(), "CopyStatusURL must be set before calling this method.");
 										bool flag;
 										// All three flags are set to true before T runs, so the
 										// request is sent with them in effect. ResumeSession uses
@@ -685,7 +685,7 @@ namespace CloudStorage
 										this.owner.eov = (flag = true);
 										this.owner.eox = flag;
 										this.owner.eow = flag;
-										awaiter = this.owner.T(this.owner.j.GetText(), 1, "").GetAwaiter();
+										awaiter = this.owner.SendCommandAsync(this.owner.j.GetText(), 1, "").GetAwaiter();
 										if (!awaiter.IsCompleted)
 										{
 											this.State = (num = 0);
@@ -814,12 +814,12 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.jy(this.owner.eol.GetText(), "ResumeURL must be set before calling this method.");
+						this.owner.CheckNotEmpty(this.owner.eol.GetText(), "ResumeURL must be set before calling this method.");
 						bool flag;
 						this.owner.eov = (flag = true);
 						this.owner.eox = flag;
 						this.owner.eow = flag;
-						awaiter = this.owner.T(this.owner.eol.GetText(), 1, "").GetAwaiter();
+						awaiter = this.owner.SendCommandAsync(this.owner.eol.GetText(), 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -988,8 +988,8 @@ namespace CloudStorage
 								}
 								// U is reset with false, -1 and false before every send, so
 								// options from an earlier request do not carry over into this one.
-								this.owner.U(false, -1L, false);
-								awaiter = this.owner.p(this.urlBuilder.GetText(), this.httpMethod, this.content, false).GetAwaiter();
+								this.owner.BeginTransferCore(false, -1L, false);
+								awaiter = this.owner.SendRequestAsync2(this.urlBuilder.GetText(), this.httpMethod, this.content, false).GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 0);
@@ -1000,7 +1000,7 @@ namespace CloudStorage
 								}
 							}
 							awaiter.GetResult();
-							awaiter = this.owner.a(this.owner.eok, false).GetAwaiter();
+							awaiter = this.owner.StartUploadAsync(this.owner.eok, false).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 1);
@@ -1018,8 +1018,8 @@ namespace CloudStorage
 						if (hasQuery)
 						{
 							this.queryBuilder = new TextBuffer2();
-							this.owner.ce(this.queryBuilder);
-							awaiter = this.owner.Gs(this.queryBuilder).GetAwaiter();
+							this.owner.ReadBodyText(this.queryBuilder);
+							awaiter = this.owner.SendBodyAsync(this.queryBuilder).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 2);

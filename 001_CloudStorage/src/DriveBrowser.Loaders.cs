@@ -34,7 +34,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           // once.
           if(enx.IsEqual("latest"))
           {
-            jR("token", "latest");
+            AddHeader("token", "latest");
             enx.Clear();
           }
           // A stored next link takes precedence over a stored delta link; only with neither is a
@@ -101,11 +101,11 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       // $top is added only to a freshly built request, because a reused continuation link is sent
       // as it is.
       if(!flagA && (eof > 0))
-      { jI("$top", eof); }
+      { AddHeaderInt("$top", eof); }
 
       eox = s = flagA;
 
-      await T(buffer.GetText(), 1, "");
+      await SendCommandAsync(buffer.GetText(), 1, "");
 
       // When iby is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.

@@ -341,7 +341,7 @@ namespace CloudStorage {
 				try
 				{
 					Owner.SetOtherHeaders(headerBuffer.GetText());
-					await Owner.T(requestBuffer.GetText(), 2, Owner.JsonBody.ToJson());
+					await Owner.SendCommandAsync(requestBuffer.GetText(), 2, Owner.JsonBody.ToJson());
 				}
 				finally
 				{
@@ -423,8 +423,8 @@ namespace CloudStorage {
 				pathBuilder.Append("/root");
 				// Asks for only the id field, so the reply carries just the value that is read
 				// back into Buffer.
-				Owner.jR("$select", "id");
-				await Owner.T(pathBuilder.GetText(), 1, "");
+				Owner.AddHeader("$select", "id");
+				await Owner.SendCommandAsync(pathBuilder.GetText(), 1, "");
 				Owner.SelectPath("/json/id");
 				Buffer.Set(((ClientBase)Owner).GetResponseText());
 			}

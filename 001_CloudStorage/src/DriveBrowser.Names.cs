@@ -129,7 +129,7 @@ namespace CloudStorage {
 		private async Task X(string id, string path, string name, ItemSink item) {
 			TextBuffer2 url = new TextBuffer2();
 			BuildItemPath("", id, path, name, "", url);
-			await T(url.GetText(), 1, "");
+			await SendCommandAsync(url.GetText(), 1, "");
 			await q("/json", item);
 		}
 
@@ -179,7 +179,7 @@ namespace CloudStorage {
 			if (!copy) await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
 			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
 			await JsonBody.EndObjectAsync();
-			await T(url.GetText(), copy ? 2 : 7, JsonBody.ToJson());
+			await SendCommandAsync(url.GetText(), copy ? 2 : 7, JsonBody.ToJson());
 			if (copy) j.Set(GetHeaderValue("Location"));
 		}
 

@@ -198,7 +198,7 @@ namespace CloudStorage {
             TextBuffer2 extraBuffer = new TextBuffer2();
             try {
                 if (eow) {
-                    extraBuffer.Set(IR());
+                    extraBuffer.Set(GetAuthorization());
                     ce("");
                 }
                 i(Path, headerBuffer);

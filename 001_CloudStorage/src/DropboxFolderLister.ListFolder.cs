@@ -118,7 +118,7 @@ namespace CloudStorage
             await JsonBody.EndObjectAsync();
             // Sends the JSON body built above as a POST to the chosen endpoint; the body object is
             // closed just before.
-            await T(url.GetText(), 2, JsonBody.ToJson());
+            await SendCommandAsync(url.GetText(), 2, JsonBody.ToJson());
             // Prior results are kept only when the same mode ran last and this call is a
             // continuation, so continued pages accumulate; any fresh listing or mode switch starts
             // from an empty collection.

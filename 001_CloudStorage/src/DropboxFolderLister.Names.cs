@@ -77,7 +77,7 @@ namespace CloudStorage {
 		private void ResetFields() { ResetProperties(); }
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
-		private string po() { return IR(); }
+		private string po() { return GetAuthorization(); }
 		private void Ql(string value) { ce(value); }
 
 		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }

@@ -14,7 +14,7 @@ namespace CloudStorage
 			await WriteJsonStringAsync("path", request.GetText());
 			await f("parent_rev", updateRevision.GetText(), 2);
 			await JsonBody.EndObjectAsync();
-			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
+			await SendCommandAsync(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
 		}
 
 		private async Task DownloadResourceAsync(string path)
@@ -46,7 +46,7 @@ namespace CloudStorage
 			await JsonBody.EndObjectAsync();
 			// Content endpoints take their JSON in the "arg" header, so it is set before the
 			// request is sent.
-			jR("arg", JsonBody.ToJson());
+			AddHeader("arg", JsonBody.ToJson());
 			if (isFolder)
 			{
 				await UploadRangeAsync("https://content.dropboxapi.com/2/files/download_zip", false);
@@ -98,10 +98,10 @@ namespace CloudStorage
 				requestContext.J();
 				// dwv is set again before each call, so both requests run with it true.
 				omitRequestBody = true;
-				await T("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
+				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
 				await LoadAccountInfoAsync(requestContext);
 				omitRequestBody = true;
-				await T("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
+				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
 				await LoadSpaceAllocationAsync(requestContext);
 			}
 			finally
@@ -128,7 +128,7 @@ namespace CloudStorage
 			if (maxResults > 0)
 				await f("limit", maxResults);
 			await JsonBody.EndObjectAsync();
-			await T(url.GetText(), 2, JsonBody.ToJson());
+			await SendCommandAsync(url.GetText(), 2, JsonBody.ToJson());
 			bool hasCursor = await TrySelectAsync("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
 			SetLatestCursor(hasCursor ? GetResponseText() : "");

@@ -724,7 +724,7 @@ namespace CloudStorage {
           case 4:
             return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.JsonBody.ToJson());
+            return this.owner.SendCommandAsync("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.JsonBody.ToJson());
         }
       }
 
@@ -835,7 +835,7 @@ namespace CloudStorage {
           case 8:
             return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.JsonBody.ToJson());
+            return this.owner.SendCommandAsync("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.JsonBody.ToJson());
         }
       }
 

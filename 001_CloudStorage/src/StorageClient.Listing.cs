@@ -20,18 +20,18 @@ namespace CloudStorage {
       TextBuffer2 Request = new TextBuffer2();
       AppendResourcePath("", FolderPath, Request);
       if (!ContainsHeader(AdditionalHeaders, "fields")) {
-        jR("fields", defaultResourceFields.GetText());
+        AddHeader("fields", defaultResourceFields.GetText());
       }
       try {
         ddb = true;
-        await T(Request.GetText(), 1, "");
+        await SendCommandAsync(Request.GetText(), 1, "");
       }
       catch (ApiException ApiError) {
         // On error 702 the same request is retried once with "/trash" appended; any other error is
         // rethrown unchanged.
         if (ApiError.GetCode() == 702) {
           Request.Append("/trash");
-          await T(Request.GetText(), 1, "");
+          await SendCommandAsync(Request.GetText(), 1, "");
         }
         else {
           throw;
@@ -52,10 +52,10 @@ namespace CloudStorage {
         case 2:
           AppendResourcePath("/items", FolderId, Request);
           if (maxResults > 0) {
-            jI("limit", maxResults);
+            AddHeaderInt("limit", maxResults);
           }
           if (Mode == 0) {
-            jR("usemarker", "true");
+            AddHeader("usemarker", "true");
           }
           // A page token is sent only when the last listing used this same mode, so a marker saved
           // by one mode is never reused by another.
@@ -63,21 +63,21 @@ namespace CloudStorage {
           if (HasMore) {
             // Mode 0 pages with a marker and mode 2 with an offset, both held in V; dda decides
             // whose token it is.
-            jR(Mode == 0 ? "marker" : "offset", V.GetText());
+            AddHeader(Mode == 0 ? "marker" : "offset", V.GetText());
           }
           break;
         case 1:
           Request.Set("https://api.box.com/2.0/search"
             );
-          jR("query"
+          AddHeader("query"
             , FolderId);
           if (maxSearchResults > 0) {
-            jI("limit", maxSearchResults
+            AddHeaderInt("limit", maxSearchResults
               );
           }
           HasMore = dcr.Length() > 0;
           if (HasMore) {
-            jR("offset", dcr.GetText()
+            AddHeader("offset", dcr.GetText()
               );
           }
           // Strips every "d:" from the ancestor folder filter value before the search is sent.
@@ -94,22 +94,22 @@ namespace CloudStorage {
           AppendResourcePath("/versions"
             , FolderId, Request);
           if (maxResults > 0) {
-            jI("limit", maxResults
+            AddHeaderInt("limit", maxResults
               );
           }
           HasMore = dcu.Length() > 0;
           if (HasMore) {
-            jR("offset", dcu.GetText()
+            AddHeader("offset", dcu.GetText()
               );
           }
           break;
       }
       // Version listings are sent without the "fields" parameter.
       if (Mode != 3) {
-        jR("fields", defaultResourceFields.GetText());
+        AddHeader("fields", defaultResourceFields.GetText());
       }
       skipQueryParameters = true;
-      await T(Request.GetText(), 1, "");
+      await SendCommandAsync(Request.GetText(), 1, "");
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.
       if (!(AccumulatePages && dda == Mode) || !HasMore) {

@@ -75,7 +75,7 @@ namespace CloudStorage {
 		private void BuildErrorMessage(TextBuffer2 output) { ReadBodyText(output); }
 		private Task ReadResponseAsync(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
 		private Task TransferAsync(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
-		private Task SendRequestAsync(string url, int method, string body) { return T(url, method, body); }
+		private Task SendRequestAsync(string url, int method, string body) { return SendCommandAsync(url, method, body); }
 		private Task WritePropertyAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }

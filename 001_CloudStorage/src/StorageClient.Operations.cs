@@ -6,7 +6,7 @@ internal partial class StorageClient : ClientBase, IFileResource, ICertificateHo
 
 private async Task<string> CreateFolderAsync(string folderName, string parentId)
 {
-jy(folderName, "FolderName must be specified when calling this method.");
+CheckNotEmpty(folderName, "FolderName must be specified when calling this method.");
 this.ValidateParameter("ParentId", parentId, false, true, true);
 K();
 await this.JsonBody.BeginObjectAsync();
@@ -17,7 +17,7 @@ await this.JsonBody.BeginObjectAsync();
 await WriteJsonStringAsync("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.JsonBody.EndObjectAsync();
 await this.JsonBody.EndObjectAsync();
-await this.T("https://api.box.com/2.0/folders", 2, this.JsonBody.ToJson());
+await this.SendCommandAsync("https://api.box.com/2.0/folders", 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(false);
 return result;
 }
@@ -39,7 +39,7 @@ await this.JsonBody.EndObjectAsync();
 // Only files send a version; for folders the value is empty.
 await this.f("version", hasFile ? this.versionId.GetText() : "", 2);
 await this.JsonBody.EndObjectAsync();
-await this.T(request.GetText(), 2, this.JsonBody.ToJson());
+await this.SendCommandAsync(request.GetText(), 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(hasFile);
 return result;
 }
@@ -64,9 +64,9 @@ private async Task<string> GetExpiringEmbedLinkAsync(string fileId)
 this.ValidateParameter("FileId", fileId, true, false, false);
 TextBuffer2 query = new TextBuffer2();
 AppendResourcePath("", fileId, query);
-jR("fields", "expiring_embed_link");
+AddHeader("fields", "expiring_embed_link");
 skipQueryParameters = true;
-await this.T(query.GetText(), 1, "");
+await this.SendCommandAsync(query.GetText(), 1, "");
 SelectPath("/json/expiring_embed_link/url");
 return W();
 }
@@ -78,7 +78,7 @@ TextBuffer2 query = new TextBuffer2();
 AppendResourcePath("/metadata", resourceId, query);
 // Uses the same scope and template defaults as RemoveMetadataAsync.
 query.AppendFormat("/%s/%s", GetLength(scope) > 0 ? scope : "global", GetLength(template) > 0 ? template : "properties");
-await this.T(query.GetText(), 6, "");
+await this.SendCommandAsync(query.GetText(), 6, "");
 }
 
 private async Task DeleteFolderAsync(string folderId)
@@ -99,9 +99,9 @@ try
 if (options.bE()) {query.Append("/trash");}
 // If-Match is sent only when the options hold a non-empty value for it.
 if (GetLength(options.v()) > 0) {headers.Format("If-Match: %s\r\n", options.v());}
-if (IsFolderId(folderId)) {jR("recursive", "true");}
+if (IsFolderId(folderId)) {AddHeader("recursive", "true");}
 base.SetOtherHeaders(headers.GetText());
-await this.T(query.GetText(), 6, "");
+await this.SendCommandAsync(query.GetText(), 6, "");
 }
 finally {
                 base.SetOtherHeaders(parentQuery.GetText());Reset();
@@ -131,8 +131,8 @@ TextBuffer2 thumbnailQuery = new TextBuffer2();
 r(thumbnailFormat, thumbnailQuery);
 path.Format("/thumbnail.%s", thumbnailQuery.GetText());
 W(thumbnailSize, thumbnailQuery);
-jR("min_height", thumbnailQuery.GetText());
-jR("min_width", thumbnailQuery.GetText());
+AddHeader("min_height", thumbnailQuery.GetText());
+AddHeader("min_width", thumbnailQuery.GetText());
 retryAfter.Clear();
 useThumbnail = false;
 }
@@ -152,8 +152,8 @@ if (downloadType == 1) {
 private async Task GetCurrentUserAsync()
 {
 skipQueryParameters = true;
-jR("fields", defaultAccountFields.GetText());
-await this.T("https://api.box.com/2.0/users/me", 1, "");
+AddHeader("fields", defaultAccountFields.GetText());
+await this.SendCommandAsync("https://api.box.com/2.0/users/me", 1, "");
 dca.U();
 await LoadUserInfo(dca);
 }

@@ -175,7 +175,7 @@ namespace CloudStorage {
 		{
 			this.skipQueryParameters = true;
 			this.LX("application/json");
-			await this.T(requestPath, 2, requestBody);
+			await this.SendCommandAsync(requestPath, 2, requestBody);
 			this.ReadSessionInfo();
 		}
 	
@@ -186,7 +186,7 @@ namespace CloudStorage {
 		private async Task ListUploadedFragmentsAsync(TextBuffer2 parts)
 		{
 			TextBuffer2 url = new TextBuffer2();
-			this.jy(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
+			this.CheckNotEmpty(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
 			url.Set(this.sessionEndpointsStatus.GetText());
 			url.Append("/parts");
 			this.LX("");
@@ -198,9 +198,9 @@ namespace CloudStorage {
 				// The first request carries no offset because page starts empty.
 				if (page.Length() > 0)
 				{
-					this.jR("offset", page.GetText());
+					this.AddHeader("offset", page.GetText());
 				}
-				await this.T(url.GetText(), 1, "");
+				await this.SendCommandAsync(url.GetText(), 1, "");
 				this.JsonDocument.e(true);
 				if (!await this.c("/json/entries", page))
 				{

@@ -616,7 +616,7 @@ namespace CloudStorage {
             // Search filters are registered before the parameters already present in the url.
             for (int index = 0; index < searchFilters.Count; index++) {
                 QueryParam param = (QueryParam)searchFilters[index];
-                jR(param.GetName(), param.GetValue());
+                AddHeader(param.GetName(), param.GetValue());
             }
             // The query string after the '?' is split on '&'. The url is then cut back to its part
             // before '?' and rebuilt below from the collected parameters.
@@ -636,11 +636,11 @@ namespace CloudStorage {
                     // branch and is dropped.
                     if (separator < 0 || !(separator < name.Length() - 1)) {
                         value.Clear();
-                        jR(name.GetText(), value.GetText());
+                        AddHeader(name.GetText(), value.GetText());
                     } else if (separator > 0) {
                         value.Set(name.SubstringFrom(separator + 1));
                         name.KeepRange(0, separator);
-                        jR(name.GetText(), value.GetText());
+                        AddHeader(name.GetText(), value.GetText());
                     }
                     partIndex++;
                 }
