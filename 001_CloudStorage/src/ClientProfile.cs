@@ -81,13 +81,13 @@ namespace CloudStorage {
 			if (this.GetWidth() == 2) { 
 				throw new ServiceException(202, "Unsupported client profile Device.");
 			}
-			this.client.S(this.GetPlatform());
-			this.client.b(this.GetUserAgent());
-			this.client.W(this.GetWidth());
-			this.client.p(this.GetHeight());
-			this.client.T(this.GetLanguage());
-			this.client.H(this.GetManufacturer());
-			return this.client.QS();
+			this.client.SetClientId(this.GetPlatform());
+			this.client.SetAuthURL(this.GetUserAgent());
+			this.client.SetClientProfile(this.GetWidth());
+			this.client.SetGrantType(this.GetHeight());
+			this.client.SetClientSecret(this.GetLanguage());
+			this.client.SetScope(this.GetManufacturer());
+			return this.client.GetAuthorizationURL();
 		}
 		#endregion
 

@@ -24,7 +24,7 @@ namespace CloudStorage {
 		}
 
 		public void ConfigureParams(string userAgent, string region, string manufacturer) {
-			this.OA();
+			this.ResetTokens();
 			profile.SetUserAgent(userAgent);
 			profile.SetRegion(region);
 			profile.SetManufacturer(manufacturer);
@@ -47,38 +47,38 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// The profile and token are cleared before base.OA runs, and the PKCE flag and the value 2
+		/// The profile and token are cleared before base.ResetTokens runs, and the PKCE flag and the value 2
 		/// are applied after it, so the base reset cannot undo them.
 		/// </summary>
-		public override void OA() {
+		public override void ResetTokens() {
 			profile.Reset();
 			automaticRefresh = true;
 			forceRefresh = false;
 			accessToken = "";
-			base.OA();
-			this.mA(true);
-			this.mW(2);
+			base.ResetTokens();
+			this.SetUsePkce(true);
+			this.SetChallengeEncoding(2);
 		}
 
 		public void FetchAccessToken(bool interactive) {
-			this.fj(interactive);
-			g(profile.GetDeviceId());
-			H(profile.GetManufacturer());
-			this.S(profile.GetPlatform());
-			this.q(profile.GetLocale());
-			this.W(profile.GetWidth());
-			p(profile.GetHeight());
-			this.C(profile.GetTimezone());
-			this.T(profile.GetLanguage());
-			this.b(profile.GetUserAgent());
-			this.I(profile.GetRegion());
+			this.SetInteractive(interactive);
+			SetRefreshToken(profile.GetDeviceId());
+			SetScope(profile.GetManufacturer());
+			this.SetClientId(profile.GetPlatform());
+			this.SetRedirectURI(profile.GetLocale());
+			this.SetClientProfile(profile.GetWidth());
+			SetGrantType(profile.GetHeight());
+			this.SetExpiresAt(profile.GetTimezone());
+			this.SetClientSecret(profile.GetLanguage());
+			this.SetAuthURL(profile.GetUserAgent());
+			this.SetTokenURL(profile.GetRegion());
 			// The device name is only passed on when I() returns 1.
-			if (this.I() == 1) {
-				this.v(profile.GetDeviceName());
+			if (this.GetGrantType() == 1) {
+				this.SetAuthorizationCode(profile.GetDeviceName());
 			}
 
 			try {
-				accessToken = this.fd(forceRefresh);
+				accessToken = this.Authorize(forceRefresh);
 			} catch (ServiceException e) {
 				// Error 816 from a non-interactive fetch becomes error 701, which reports that the
 				// token is missing or expired. Interactive fetches rethrow the original error.
@@ -98,9 +98,9 @@ namespace CloudStorage {
 			}
 			// Device name, id and timezone produced by the fetch are written back to the profile
 			// so the next fetch sends them.
-			profile.SetDeviceName(this.M());
-			profile.SetDeviceId(this.v());
-			profile.SetTimezone(base.b());
+			profile.SetDeviceName(this.GetAuthorizationCode());
+			profile.SetDeviceId(this.GetRefreshToken());
+			profile.SetTimezone(base.GetExpiresAt());
 		}
 
 		public bool IsUnknownProperty(ConfigLine setting) {
@@ -139,70 +139,70 @@ namespace CloudStorage {
 			// The expiration can only be read. Writing it is not matched here and falls through to
 			// return "".
 			if (setting.Is("OAuthAccessTokenExpiration") && setting.IsGet()) {
-				return e().ToString() ?? "";
+				return GetExpiresIn().ToString() ?? "";
 			}
 			else if (setting.Is("OAuthAuthorizationTokenType")) {
-				if (setting.IsGet()) return this.Z();
-				this.Z(setting.GetValue());
+				if (setting.IsGet()) return this.GetTokenTypeSetting();
+				this.SetTokenTypeSetting(setting.GetValue());
 			} else if (setting.Is("OAuthAutomaticRefresh")) {
 				if (setting.IsGet()) return automaticRefresh ? "True" : "False" ;
 				automaticRefresh = setting.BoolValue();
 			} else if (setting.Is("OAuthBrowserResponseTimeout")) {
-				if (setting.IsGet()) return ey().ToString() ?? "";
-				this.mX(setting.IntValue());
+				if (setting.IsGet()) return GetBrowserTimeout().ToString() ?? "";
+				this.SetBrowserTimeout(setting.IntValue());
 			} else if (setting.Is("OAuthIncludeEmptyRedirectURI")) {
-				if (setting.IsGet()) return eS() ? "True" : "False";
-				this.mH(setting.BoolValue());
+				if (setting.IsGet()) return GetIncludeEmptyRedirect() ? "True" : "False";
+				this.SetIncludeEmptyRedirect(setting.BoolValue());
 			} else if (setting.Is("OAuthJWTPayload")) {
-				if (setting.IsGet()) return ek();
+				if (setting.IsGet()) return GetJwtPayload();
 			} else if (setting.Is("OAuthJWTXPath")) {
-				if (setting.IsGet()) return eb();
-				this.mS(setting.GetValue());
+				if (setting.IsGet()) return GetJwtXPath();
+				this.SetJwtXPath(setting.GetValue());
 			} else if (setting.Is("OAuthJWTXText")) { 
-				if (setting.IsGet()) return en();
+				if (setting.IsGet()) return GetJwtValue();
 			} else if (setting.Is("OAuthParamCount")) {
-				if (setting.IsGet()) return n().Count.ToString() ?? "";
+				if (setting.IsGet()) return GetExtraParams().Count.ToString() ?? "";
 				int count = setting.IntValue();
 				// The list only grows. A smaller count, or zero, leaves the existing entries in
 				// place.
-				while (count > 0 && n().Count < count) {
-					n().Add(new HeaderField());
+				while (count > 0 && GetExtraParams().Count < count) {
+					GetExtraParams().Add(new HeaderField());
 				}
 			} else if (setting.Is("OAuthParamName")) {
 				int index = setting.getIndex();
 				// A negative index passes this check and reaches the list indexer.
-				if (!(index < n().Count)) return "";
-				if (setting.IsGet()) return ((HeaderField) n()[index]).GetName();
-				((HeaderField) n()[index]).SetName(setting.GetValue());
+				if (!(index < GetExtraParams().Count)) return "";
+				if (setting.IsGet()) return ((HeaderField) GetExtraParams()[index]).GetName();
+				((HeaderField) GetExtraParams()[index]).SetName(setting.GetValue());
 			} else if (setting.Is("OAuthParamValue")) {
 				int index = setting.getIndex();
-				if (!(index < n().Count)) return "";
-				if (setting.IsGet()) return ((HeaderField) n()[index]).GetValue();
-				((HeaderField) n()[index]).SetValue(setting.GetValue());
+				if (!(index < GetExtraParams().Count)) return "";
+				if (setting.IsGet()) return ((HeaderField) GetExtraParams()[index]).GetValue();
+				((HeaderField) GetExtraParams()[index]).SetValue(setting.GetValue());
 			} else if (setting.Is("OAuthPasswordGrantUsername")) {
-				if (setting.IsGet()) return et();
-				this.mR(setting.GetValue());
+				if (setting.IsGet()) return GetUsername();
+				this.SetUsername(setting.GetValue());
 			} else if (setting.Is("OAuthPKCEChallengeEncoding")) {
-				if (setting.IsGet()) return eX().ToString() ?? "";
-				this.mW(setting.IntValue());
+				if (setting.IsGet()) return GetChallengeEncoding().ToString() ?? "";
+				this.SetChallengeEncoding(setting.IntValue());
 			} else if (setting.Is("OAuthReUseWebServer")) {
-				if (setting.IsGet()) return ef() ? "True" : "False";
-				this.mE(setting.BoolValue());
+				if (setting.IsGet()) return GetReuseWebServer() ? "True" : "False";
+				this.SetReuseWebServer(setting.BoolValue());
 			} else if (setting.Is("OAuthUsePKCE")) {
-				if (setting.IsGet()) return eh() ? "True" : "False";
-				this.mA(setting.BoolValue());
+				if (setting.IsGet()) return GetUsePkce() ? "True" : "False";
+				this.SetUsePkce(setting.BoolValue());
 			} else if (setting.Is("OAuthWebServerFailedResponse")) {
-				if (setting.IsGet()) return eG();
-				this.mv(setting.GetValue());
+				if (setting.IsGet()) return GetWebServerFailedResponse();
+				this.SetWebServerFailedResponse(setting.GetValue());
 			} else if (setting.Is("OAuthWebServerHost")) {
-				if (setting.IsGet()) return eO();
-				this.mN(setting.GetValue());
+				if (setting.IsGet()) return GetWebServerHost();
+				this.SetWebServerHost(setting.GetValue());
 			} else if (setting.Is("OAuthWebServerPort")) {
-				if (setting.IsGet()) return ed().ToString() ?? "";
-				this.mO(setting.IntValue());
+				if (setting.IsGet()) return GetWebServerPort().ToString() ?? "";
+				this.SetWebServerPort(setting.IntValue());
 			} else if (setting.Is("OAuthWebServerResponse")) {
-				if (setting.IsGet()) return eI();
-				this.my(setting.GetValue());
+				if (setting.IsGet()) return GetWebServerResponse();
+				this.SetWebServerResponse(setting.GetValue());
 			} else if (setting.Is("OAuthWebServerCertStore")) {
 				// The certificate is built only when the subject is set, so the store, password
 				// and type must be set before the subject.
@@ -217,19 +217,19 @@ namespace CloudStorage {
 			} else if (setting.Is("OAuthWebServerCertSubject")) {
 				if (setting.IsGet()) return certSubject;
 				certSubject = setting.GetValue();
-				this.mk(new Certificate2(certStoreType, certStore, certStorePassword, certSubject));
+				this.SetWebServerCertificate(new Certificate2(certStoreType, certStore, certStorePassword, certSubject));
 			} else if (setting.Is("OAuthWebServerSSLEnabled")) {
-				if (setting.IsGet()) return eQ() ? "True" : "False";
-				this.mf(setting.BoolValue());
+				if (setting.IsGet()) return GetWebServerSsl() ? "True" : "False";
+				this.SetWebServerSsl(setting.BoolValue());
 			} else if (setting.Is("OAuthWebServerActive")) {
-				if (setting.IsGet()) return er() ? "True" : "False";
+				if (setting.IsGet()) return IsWebServerRunning() ? "True" : "False";
 				// Setting the value to true calls QX and setting it to false calls Qf; reading it
 				// returns er().
 				if (setting.BoolValue()) {
-					QX();
+					StartWebServer();
 				}
 				else {
-					Qf();
+					StopWebServer();
 				}
 			} else {
 				return base.VX(setting);

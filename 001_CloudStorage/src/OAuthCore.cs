@@ -8,8 +8,7 @@ namespace CloudStorage {
 	/// component): builds the authorization URL (state, scope, redirect URI, PKCE S256 or plain), takes the
 	/// code from the browser's redirect through the local WebServer, and exchanges it, or a refresh token,
 	/// at the token endpoint (application/x-www-form-urlencoded POST, JSON answer). Grant types: 0 the code from
-	/// the browser through the local web server, 1 a code already given, 2 client credentials, 3 password. The
-	/// short names are the ones OAuthClient2 and ClientProfile call.</summary>
+	/// the browser through the local web server, 1 a code already given, 2 client credentials, 3 password.</summary>
 	internal class OAuthCore : IAuthorizer {
 		public string ClientId = "", ClientSecret = "", ServerAuthURL = "", ServerTokenURL = "", AuthorizationScope = "";
 		public string RedirectURI = "", WebServerHost = "127.0.0.1";
@@ -24,55 +23,50 @@ namespace CloudStorage {
 		private readonly ObjectList extraParams = new ObjectList();
 
 		// ---- the client's parameters, in the names OAuthClient2 and ClientProfile use ----
-		public void S(string clientId) { ClientId = clientId ?? ""; }
-		public void T(string clientSecret) { ClientSecret = clientSecret ?? ""; }
-		public void H(string scope) { AuthorizationScope = scope ?? ""; }
-		public void b(string authUrl) { ServerAuthURL = authUrl ?? ""; }
-		public void I(string tokenUrl) { ServerTokenURL = tokenUrl ?? ""; }
-		public void q(string redirectUri) { RedirectURI = redirectUri ?? ""; }
-		public void g(string refresh) { refreshToken = refresh ?? ""; }
+		public void SetClientId(string clientId) { ClientId = clientId ?? ""; }
+		public void SetClientSecret(string clientSecret) { ClientSecret = clientSecret ?? ""; }
+		public void SetScope(string scope) { AuthorizationScope = scope ?? ""; }
+		public void SetAuthURL(string authUrl) { ServerAuthURL = authUrl ?? ""; }
+		public void SetTokenURL(string tokenUrl) { ServerTokenURL = tokenUrl ?? ""; }
+		public void SetRedirectURI(string redirectUri) { RedirectURI = redirectUri ?? ""; }
 		/// <summary>The client profile: 0 application, 1 browser (2, device, is refused by ClientProfile).</summary>
-		public void W(int profile) { clientProfile = profile; }
-		public void p(int grant) { grantType = grant; }
+		public void SetClientProfile(int profile) { clientProfile = profile; }
+		public void SetGrantType(int grant) { grantType = grant; }
 		/// <summary>The grant type.</summary>
-		public int I() { return grantType; }
+		public int GetGrantType() { return grantType; }
 		/// <summary>The authorization code to exchange (grant type 1).</summary>
-		public void v(string code) { authorizationCode = code ?? ""; }
-		/// <summary>The refresh token the last exchange returned.</summary>
-		public string v() { return refreshToken; }
+		public void SetAuthorizationCode(string code) { authorizationCode = code ?? ""; }
 		/// <summary>The code the last exchange used.</summary>
-		public string M() { return authorizationCode; }
+		public string GetAuthorizationCode() { return authorizationCode; }
 		/// <summary>When the access token expires (UTC, ISO 8601), set or as the last exchange reported.</summary>
-		public void C(string expiry) { expiresAt = expiry ?? ""; }
-		public string b() { return expiresAt; }
+		public void SetExpiresAt(string expiry) { expiresAt = expiry ?? ""; }
+		public string GetExpiresAt() { return expiresAt; }
 		/// <summary>Whether a browser sign-in may run when no token can be had otherwise.</summary>
-		public void fj(bool value) { interactive = value; }
-		public string Z() { return tokenTypeSetting; }
-		public void Z(string value) { tokenTypeSetting = value ?? ""; }
-		public bool eS() { return includeEmptyRedirect; }
-		public void mH(bool value) { includeEmptyRedirect = value; }
-		public string et() { return username; }
-		public void mR(string value) { username = value ?? ""; }
-		public bool ef() { return reuseWebServer; }
-		public void mE(bool value) { reuseWebServer = value; }
-		public string eG() { return webServerFailedResponse; }
-		public void mv(string value) { webServerFailedResponse = value ?? ""; }
-		public string eI() { return webServerResponse; }
-		public void my(string value) { webServerResponse = value ?? ""; }
-		public void mk(Certificate2 certificate) { webServerCertificate = certificate; }
-		public bool eQ() { return webServerSsl; }
-		public void mf(bool value) { webServerSsl = value; }
+		public void SetInteractive(bool value) { interactive = value; }
+		public string GetTokenTypeSetting() { return tokenTypeSetting; }
+		public void SetTokenTypeSetting(string value) { tokenTypeSetting = value ?? ""; }
+		public bool GetIncludeEmptyRedirect() { return includeEmptyRedirect; }
+		public void SetIncludeEmptyRedirect(bool value) { includeEmptyRedirect = value; }
+		public string GetUsername() { return username; }
+		public void SetUsername(string value) { username = value ?? ""; }
+		public bool GetReuseWebServer() { return reuseWebServer; }
+		public void SetReuseWebServer(bool value) { reuseWebServer = value; }
+		public string GetWebServerFailedResponse() { return webServerFailedResponse; }
+		public void SetWebServerFailedResponse(string value) { webServerFailedResponse = value ?? ""; }
+		public string GetWebServerResponse() { return webServerResponse; }
+		public void SetWebServerResponse(string value) { webServerResponse = value ?? ""; }
+		public void SetWebServerCertificate(Certificate2 certificate) { webServerCertificate = certificate; }
+		public bool GetWebServerSsl() { return webServerSsl; }
+		public void SetWebServerSsl(bool value) { webServerSsl = value; }
 		/// <summary>True while the local web server listens.</summary>
-		public bool er() { return activeServer != null; }
-		/// <summary>Starts the local web server (kept until Qf).</summary>
-		public void QX() { if (activeServer == null) { activeServer = NewServer(); webServerPort = activeServer.Start(WebServerHost, webServerPort); } }
-		public void Qf() { if (activeServer != null) { activeServer.Stop(); activeServer = null; } }
-		/// <summary>The authorization URL (ClientProfile.BuildProfile).</summary>
-		public string QS() { return GetAuthorizationURL(); }
-		public string eb() { return jwtXPath; }
-		public void mS(string value) { jwtXPath = value ?? ""; }
+		public bool IsWebServerRunning() { return activeServer != null; }
+		/// <summary>Starts the local web server (kept until StopWebServer).</summary>
+		public void StartWebServer() { if (activeServer == null) { activeServer = NewServer(); webServerPort = activeServer.Start(WebServerHost, webServerPort); } }
+		public void StopWebServer() { if (activeServer != null) { activeServer.Stop(); activeServer = null; } }
+		public string GetJwtXPath() { return jwtXPath; }
+		public void SetJwtXPath(string value) { jwtXPath = value ?? ""; }
 		/// <summary>The JSON payload of the last id_token (else access token) when it is a JWT.</summary>
-		public string ek() {
+		public string GetJwtPayload() {
 			string jwt = idToken.Length > 0 ? idToken : accessToken;
 			string[] parts = jwt.Split('.');
 			if (parts.Length != 3) return "";
@@ -81,8 +75,8 @@ namespace CloudStorage {
 			try { return Encoding.UTF8.GetString(Convert.FromBase64String(b64)); } catch (FormatException) { return ""; }
 		}
 		/// <summary>The payload value at the JWT XPath ("/json/name").</summary>
-		public string en() {
-			string payload = ek();
+		public string GetJwtValue() {
+			string payload = GetJwtPayload();
 			if (payload.Length == 0 || jwtXPath.Length == 0) return "";
 			JsonResponseReader json = new JsonResponseReader(null, this);
 			json.Parse(payload);
@@ -101,7 +95,7 @@ namespace CloudStorage {
 		public OAuthCore(object owner, object context) : base(context ?? owner) { }
 
 		/// <summary>Back to no token, no PKCE, S256 challenges.</summary>
-		public virtual void OA() {
+		public virtual void ResetTokens() {
 			state = codeVerifier = accessToken = refreshToken = tokenType = "";
 			expiresIn = 0; usePkce = false; challengeEncoding = 2;
 			authorizationCode = expiresAt = idToken = "";
@@ -110,21 +104,21 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Use PKCE.</summary>
-		public void mA(bool value) { usePkce = value; }
-		public bool eh() { return usePkce; }
+		public void SetUsePkce(bool value) { usePkce = value; }
+		public bool GetUsePkce() { return usePkce; }
 		/// <summary>PKCE challenge encoding: 1 plain, 2 S256.</summary>
-		public void mW(int value) { challengeEncoding = value; }
-		public int eX() { return challengeEncoding; }
-		public void mX(int seconds) { browserTimeout = seconds; }
-		public int ey() { return browserTimeout; }
-		public void mN(string host) { WebServerHost = host; }
-		public string eO() { return WebServerHost; }
-		public void mO(int port) { webServerPort = port; }
-		public int ed() { return webServerPort; }
+		public void SetChallengeEncoding(int value) { challengeEncoding = value; }
+		public int GetChallengeEncoding() { return challengeEncoding; }
+		public void SetBrowserTimeout(int seconds) { browserTimeout = seconds; }
+		public int GetBrowserTimeout() { return browserTimeout; }
+		public void SetWebServerHost(string host) { WebServerHost = host; }
+		public string GetWebServerHost() { return WebServerHost; }
+		public void SetWebServerPort(int port) { webServerPort = port; }
+		public int GetWebServerPort() { return webServerPort; }
 		/// <summary>Extra authorization parameters (HeaderField name/value).</summary>
-		public ObjectList n() { return extraParams; }
+		public ObjectList GetExtraParams() { return extraParams; }
 		/// <summary>Seconds the access token is valid.</summary>
-		public int e() { return expiresIn; }
+		public int GetExpiresIn() { return expiresIn; }
 		public string GetAccessToken() { return accessToken; }
 		public string GetRefreshToken() { return refreshToken; }
 		public void SetRefreshToken(string value) { refreshToken = value ?? ""; }
@@ -158,7 +152,7 @@ namespace CloudStorage {
 
 		/// <summary>Interactive sign-in: listens for the browser's redirect on the local web server (the
 		/// redirect URI points at it), checks the state and exchanges the code.</summary>
-		public string fd(bool forceRefresh) {
+		public string Authorize(bool forceRefresh) {
 			if (!forceRefresh && accessToken.Length > 0 && !Expired()) return accessToken;
 			if (refreshToken.Length > 0) return RefreshAccessToken();
 			if (grantType == 1 && authorizationCode.Length > 0) return ExchangeCode(authorizationCode);
