@@ -447,7 +447,7 @@ namespace CloudStorage {
       properties.Reset();
       properties.SetTitle(GetHeaderValue("x-ms-access-tier"));
       properties.SetDescription(GetHeaderValue("x-ms-access-tier-change-time"));
-      properties.SetActive(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
+      properties.SetActive(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
@@ -460,8 +460,8 @@ namespace CloudStorage {
       properties.SetCulture(GetHeaderValue("Content-Type"));
       properties.SetSubject(GetHeaderValue("x-ms-creation-time"));
       properties.SetNote(GetHeaderValue("ETag"));
-      properties.SetReady(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      properties.SetClosed(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      properties.SetReady(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      properties.SetClosed(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       properties.SetRetries(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       // Last-Modified is read in the HTTP date form and only converted when dateFormat is set.
       properties.SetAlias(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
@@ -478,10 +478,10 @@ namespace CloudStorage {
       // Resetting first keeps values from a previously read container out of this one.
       details.Reset();
       details.SetBody(GetHeaderValue("ETag"));
-      details.SetEnabled(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
-      details.SetVisible(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
-      details.SetLocked(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      details.SetDirty(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      details.SetEnabled(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
+      details.SetVisible(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
+      details.SetLocked(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      details.SetDirty(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       details.SetPriority(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       details.SetDetail(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
       details.SetSummary(summary);

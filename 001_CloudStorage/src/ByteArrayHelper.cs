@@ -4,7 +4,7 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>The sync family's static text/byte helpers (the counterpart of StringUtil2; the same codec format numbers).</summary>
 	internal static class ByteArrayHelper {
-		public static byte[] x(byte[] data, int offset, int count) { return StringUtil2.U(data, offset, count); }
+		public static byte[] x(byte[] data, int offset, int count) { return StringUtil2.Copy(data, offset, count); }
 		public static byte[] U(byte[] data) { return StringUtil2.W(data); }
 		public static int K(byte[] data, int offset, int count) { return StringUtil2.I(data, offset, count); }
 		/// <summary>value as a count-byte big-endian array.</summary>
@@ -41,10 +41,10 @@ namespace CloudStorage {
 		public static byte[] pM(string text) { return StringUtil2.GetBytes(text); }
 		public static byte[] pS(string text) { return StringUtil2.GetBytes(text); }
 		public static byte[] pY(string text) { return StringUtil2.GetBytes(text); }
-		public static string ToText(byte[] data) { return StringUtil2.VY(data); }
-		public static string pl(byte[] data) { return StringUtil2.VY(data); }
-		public static string pV(byte[] data) { return StringUtil2.VY(data); }
-		public static string pd(byte[] data) { return StringUtil2.VY(data); }
+		public static string ToText(byte[] data) { return StringUtil2.GetString(data); }
+		public static string pl(byte[] data) { return StringUtil2.GetString(data); }
+		public static string pV(byte[] data) { return StringUtil2.GetString(data); }
+		public static string pd(byte[] data) { return StringUtil2.GetString(data); }
 		public static string ToRawString(byte[] data) { return StringUtil2.GetRawString(data); }
 		public static string jI(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static string eI(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
@@ -80,7 +80,7 @@ namespace CloudStorage {
 	}
 
 	internal static class TextConverter {
-		public static string C(byte[] data) { return StringUtil2.VY(data); }
+		public static string C(byte[] data) { return StringUtil2.GetString(data); }
 		public static byte[] T(string text) { return StringUtil2.GetBytes(text); }
 	}
 

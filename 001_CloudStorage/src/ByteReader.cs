@@ -16,7 +16,7 @@ namespace CloudStorage {
 		public ByteReader(int capacity) { buf = new byte[capacity]; }
 		public ByteReader(byte[] data) { SetBuffer(data); }
 		/// <summary>Reads a copy of data[offset, offset+count).</summary>
-		public ByteReader(byte[] data, int offset, int count) { SetBuffer(StringUtil2.U(data, offset, count)); }
+		public ByteReader(byte[] data, int offset, int count) { SetBuffer(StringUtil2.Copy(data, offset, count)); }
 
 		// ---- buffer ----
 		public void SetBuffer(byte[] data) { buf = data ?? new byte[0]; fnu = buf.Length; fnw = 0; }

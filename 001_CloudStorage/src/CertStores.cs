@@ -99,12 +99,12 @@ namespace CloudStorage {
 			PrivateKeyInfo key = wA(handle);
 			if (key == null) return "";
 			byte[] der = key.Pkcs8.Length > 0 ? key.Pkcs8 : PrivateKeyDer(key.Rsa.Value);
-			return StringUtil2.VY(StringUtil2.b(der, key.Pkcs8.Length > 0 ? "PRIVATE KEY" : "RSA PRIVATE KEY"));
+			return StringUtil2.GetString(StringUtil2.b(der, key.Pkcs8.Length > 0 ? "PRIVATE KEY" : "RSA PRIVATE KEY"));
 		}
 		/// <summary>The public key (SubjectPublicKeyInfo) as PEM text.</summary>
 		public string yd(string subject, byte[] certData) {
 			PublicKeyInfo key = yG(subject, certData);
-			return key == null ? "" : StringUtil2.VY(StringUtil2.b(key.Encoded, "PUBLIC KEY"));
+			return key == null ? "" : StringUtil2.GetString(StringUtil2.b(key.Encoded, "PUBLIC KEY"));
 		}
 		public PublicKeyInfo yG(string subject, byte[] certData) {
 			CertEntry e = yy(subject, certData);
@@ -128,7 +128,7 @@ namespace CloudStorage {
 
 		/// <summary>The system store named by the store data ("MY", "ROOT", "CA", "TRUST") in the user's (0) or machine's (1) location.</summary>
 		protected X509Store SystemStore() {
-			string name = StringUtil2.VY(storeData).Trim().ToUpperInvariant();
+			string name = StringUtil2.GetString(storeData).Trim().ToUpperInvariant();
 			StoreName storeName = name == "ROOT" ? StoreName.Root : name == "CA" ? StoreName.CertificateAuthority : name == "TRUST" ? StoreName.TrustedPublisher : StoreName.My;
 			return new X509Store(storeName, storeType == 1 ? StoreLocation.LocalMachine : StoreLocation.CurrentUser);
 		}
@@ -137,7 +137,7 @@ namespace CloudStorage {
 			var store = SystemStore();
 			store.Open(OpenFlags.ReadOnly);
 			var pem = new StringBuilder();
-			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.VY(StringUtil2.b(cert.RawData, "CERTIFICATE")));
+			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.GetString(StringUtil2.b(cert.RawData, "CERTIFICATE")));
 			store.Close();
 			container.M(StringUtil2.GetBytes(pem.ToString()), "");
 		}
@@ -198,7 +198,7 @@ namespace CloudStorage {
 	internal class StoreHelper : CertificateStoreHandler {
 		protected override void Load() {
 			byte[] data = storeData;
-			string text = StringUtil2.VY(data).Trim();
+			string text = StringUtil2.GetString(data).Trim();
 			if (storeType == 11 || (text.Length > 0 && text.IndexOf('\n') < 0 && File.Exists(text))) data = File.ReadAllBytes(text);
 			string ascii = Encoding.ASCII.GetString(data);
 			int b = ascii.IndexOf("-----BEGIN PKCS7-----", StringComparison.Ordinal);
@@ -211,7 +211,7 @@ namespace CloudStorage {
 			for (int i = 0; i < signedData.ChildCount(); i++) {
 				Asn1Node node = signedData.Child(i);
 				if (node.Tag() != 0xa0) continue;
-				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.VY(StringUtil2.b(node.Child(c).Der, "CERTIFICATE")));
+				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.GetString(StringUtil2.b(node.Child(c).Der, "CERTIFICATE")));
 			}
 			container.M(StringUtil2.GetBytes(pem.ToString()), "");
 		}

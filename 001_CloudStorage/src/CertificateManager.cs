@@ -95,7 +95,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		SetStoreContentRange(v, 0, v.Length);
 	}
 	internal void SetStoreContentRange(byte[] v, int w, int x) {
-		storeContent = StringUtil2.U(v, w, x);
+		storeContent = StringUtil2.Copy(v, w, x);
 	}
 	internal byte[] GetStoreContent() {
 		return storeContent;
@@ -332,9 +332,9 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
 			return ((certificate != null) && (certificate.vh())).ToString();
 		} else if (coll.Matches("ExportedCert")) {
-			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
-			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("JWKAlgorithm")) {
 			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
 
@@ -778,7 +778,7 @@ internal sealed class CertificateManager: CharsetHolder {
 							if (cc_indx > 0)
 								json_x5c += ", ";
 
-							string base64EncodedCertificate = StringUtil2.VY(StringUtil2.g(certChain[cc_indx].pj(), false));
+							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].pj(), false));
 
 							json_x5c += "\"" + base64EncodedCertificate + "\"";
 						}
@@ -982,7 +982,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 
 			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
-			return StringUtil2.VY(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
+			return StringUtil2.GetString(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
 			throw new ApiException(ex, 285, ex.Message);
@@ -1495,7 +1495,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (StringUtil2.VK(content))
 			content = StringUtil2.p(1, content);
 
-		LogMessage(3, label + ": \n" + StringUtil2.VY(content), "Certificate Store");
+		LogMessage(3, label + ": \n" + StringUtil2.GetString(content), "Certificate Store");
 	}
 
 	public void LogInfo(string message) {

@@ -147,11 +147,11 @@ namespace CloudStorage {
 		/// <summary>The private key as PEM text (KeyFormat picks PKCS#8 or PKCS#1); a password is not supported.</summary>
 		public static string eS(PrivateKeyInfo key, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private key output is not supported.");
-			if (fkx == 1 && key.Rsa.HasValue) return StringUtil2.VY(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
-			return StringUtil2.VY(StringUtil2.b(Pkcs8Der(key), "PRIVATE KEY"));
+			if (fkx == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
+			return StringUtil2.GetString(StringUtil2.b(Pkcs8Der(key), "PRIVATE KEY"));
 		}
 		/// <summary>The public key as PEM text.</summary>
-		public static string Qy(PrivateKeyInfo key) { return StringUtil2.VY(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
+		public static string Qy(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
 		/// <summary>The key as text (the CSRKey setting).</summary>
 		public static string Qh(PrivateKeyInfo key) { return eS(key, ""); }
 		/// <summary>Reads a PEM (or base64 DER) private key into key.</summary>

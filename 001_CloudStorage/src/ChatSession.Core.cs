@@ -498,7 +498,7 @@ namespace CloudStorage {
 		/// <summary>Starts a listen from a clean state: no error of an earlier one is left pending.</summary>
 		protected internal void InitializeSettings() {
 			lastError = null;
-			D(null);
+			SetPendingError(null);
 		}
 		protected internal void ReportException(Exception error) {
 			FireLog(1, "Exception: " + error, "Error");

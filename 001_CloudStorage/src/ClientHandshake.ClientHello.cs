@@ -3,16 +3,16 @@ using System;
 namespace CloudStorage {
 	internal sealed partial class ClientHandshake : HandshakeBase {
 		internal async System.Threading.Tasks.Task ProcessClientHello(ByteReader Reader, int NamedGroup) {
-			jE("ClientHello message received");
+			ReportSslStatus("ClientHello message received");
 			if (buo == 10 && !K()) {
-				jE("Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
+				ReportSslStatus("Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
 				await cM(1, 100);
 				return;
 			}
 			if (buo != 10 && buo != 2) {
 				await IV("ClientHello");
 			}
-			jE(Cf());
+			ReportSslStatus(Cf());
 			if (bvp && bun != null && bun.iiw) {
 			} else {
 				bun = Cd();
@@ -26,13 +26,13 @@ namespace CloudStorage {
 			byte[] SessionId = Reader.ReadBytes(Reader.ReadUInt8());
 			SessionTicket ResumedSession = IL(SessionId);
 			if (ResumedSession != null)
-				jE("Resuming previous SSL session.");
+				ReportSslStatus("Resuming previous SSL session.");
 			int PairCount = Reader.ReadInt16() / 2;
 			int[] OfferedCipherSuites = new int[PairCount];
 			for (int OfferedIndex = 0; OfferedIndex < PairCount; OfferedIndex++) {
 				OfferedCipherSuites[OfferedIndex] = (Reader.ReadInt16() & 0xFFFF);
 			}
-			jE(In(OfferedCipherSuites));
+			ReportSslStatus(In(OfferedCipherSuites));
 			// Exactly one offered method must be the null method (0); if none is,
 			// CompressionMethod stays -1 and the handshake is refused. Any other offered methods
 			// are ignored.
@@ -209,7 +209,7 @@ namespace CloudStorage {
 			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.e() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.T()) || !CertificateKeys[0].Equals(bur.po()))) {
 				bur = new CertificateHandle(CertificateTypes[0], CertificateNames[0], CertificateSubjects[0], CertificateKeys[0]);
 				bun.iip = bur;
-				jE("The certificate is changed in the event SSLConnectionRequest.");
+				ReportSslStatus("The certificate is changed in the event SSLConnectionRequest.");
 			}
 			int ServerSignatureScheme = 0;
 			if (SignatureAlgorithms.Count != 0) {
@@ -231,8 +231,8 @@ namespace CloudStorage {
 					}
 				}
 				if (bvj) {
-					Iz("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.q(bun.iiu));
-					Iz("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(bun.Q));
+					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.q(bun.iiu));
+					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(bun.Q));
 				}
 				ServerSignatureList = null;
 			}
@@ -257,8 +257,8 @@ namespace CloudStorage {
 				SelectedId = (short)(CipherSuite.fT() & 0xFFFF);
 				bun.iij = SelectedId;
 			}
-			jE(IS(SelectedId));
-			jE("Selected Cipher Suite: " + CipherSuite);
+			ReportSslStatus(IS(SelectedId));
+			ReportSslStatus("Selected Cipher Suite: " + CipherSuite);
 			// For the older versions 771 and 770, a fixed marker is copied into the last bytes of
 			// bun.iim. This happens only when U() holds and the selected version is not one
 			// CryptoUtils.a accepts.
@@ -297,7 +297,7 @@ namespace CloudStorage {
 					if (SelectedKeyShare != null)
 						break;
 				}
-				jE("Selected Group: " + HostNameMatcher.l(SelectedGroup));
+				ReportSslStatus("Selected Group: " + HostNameMatcher.l(SelectedGroup));
 				if (SelectedKeyShare == null) {
 					// If no share matches but a common group exists, a single retry is allowed.
 					// bun.iiw records that a retry was already sent, so a second miss ends in an
@@ -352,7 +352,7 @@ namespace CloudStorage {
 				else {
 					ServerGroup = (int)MatchedPeerGroups[0];
 				}
-				jE("Selected Group: " + HostNameMatcher.l(ServerGroup));
+				ReportSslStatus("Selected Group: " + HostNameMatcher.l(ServerGroup));
 				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.W();
 				((EcdhKeyExchange)ServerKeyExchange).C(ServerGroup, false);
 				bun.j = ServerKeyExchange;
@@ -395,7 +395,7 @@ namespace CloudStorage {
 			Request.WriteUInt16(Extensions.GetLength());
 			Request.Write(Extensions.ToArray());
 			await jQ(Request);
-			jE("HelloRetryRequest message sent");
+			ReportSslStatus("HelloRetryRequest message sent");
 			// Set after sending, so the next ClientHello keeps this bun state and cannot trigger
 			// another retry.
 			Handshake.iiw = true;

@@ -82,12 +82,7 @@ namespace CloudStorage {
 		}
 
 		// ---- logging, events, configuration ----
-		private void jE(string message) { ReportSslStatus(message); }
 		private void cQ(string label, byte[] data) { LogHexDump(label, data ?? CharsetHolder.awa); }
-		private void Iz(string message) { LogMessage(message); }
-		private void E(ByteReader record, ByteReader encrypted, bool outgoing) { LogRecord(record, encrypted, outgoing); }
-		private void H(string label, byte[] clientRandom, byte[] secret) { AppendToLog(label, clientRandom, secret); }
-		private void j(int code, string message) { RaiseAlert(code, message); }
 		private TlsContext Cd() { return CreateContext(); }
 		private short CO() { return GetMaximumVersion(); }
 		private short Ce() { return GetMinimumVersion(); }
@@ -148,7 +143,7 @@ namespace CloudStorage {
 		/// <summary>Starts holding output back until pB sends the flight.</summary>
 		private void pd() { buy = new ByteReader(); }
 		/// <summary>A warning alert of TLS 1.3 with description 1: logged with its remaining bytes.</summary>
-		private void jT(ByteReader input) { jE("Warning alert received" + (input.GetRemaining() > 0 ? ": " + StringUtil2.ToHex(input.CopyRange(input.GetPosition(), input.GetRemaining())) : "")); }
+		private void jT(ByteReader input) { ReportSslStatus("Warning alert received" + (input.GetRemaining() > 0 ? ": " + StringUtil2.ToHex(input.CopyRange(input.GetPosition(), input.GetRemaining())) : "")); }
 
 		// ---- steps that the files hold as methods ----
 		private Task<ByteReader> jw(ByteReader record) { return RecordDecryptStateMachine(record); }

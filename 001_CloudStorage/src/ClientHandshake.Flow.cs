@@ -54,7 +54,7 @@ namespace CloudStorage
 
             private async Task RunAsync()
             {
-                Engine.jE("ClientHello (SSL2) message received");
+                Engine.ReportSslStatus("ClientHello (SSL2) message received");
                 ClientVersion = Input.ReadInt16();
                 // Versions are compared as 16-bit values where 768 is major 3, minor 0; anything
                 // below that is rejected before any session state is created.
@@ -82,7 +82,7 @@ namespace CloudStorage
                 {
                     CipherList[CipherIndex] = Input.ReadUInt24();
                 }
-                Engine.jE(ClientHandshake.In(CipherList));
+                Engine.ReportSslStatus(ClientHandshake.In(CipherList));
                 CipherSuiteInfo = CipherSuiteNames.k(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
                 if (CipherSuiteInfo == null)
                 {
@@ -91,8 +91,8 @@ namespace CloudStorage
                     await Engine.cM(2, 40);
                     throw new ApiException(278, "Could not agree on a cipher suite");
                 }
-                Engine.jE(ClientHandshake.IS(ClientVersion));
-                Engine.jE("Selected Cipher Suite: " + CipherSuiteInfo);
+                Engine.ReportSslStatus(ClientHandshake.IS(ClientVersion));
+                Engine.ReportSslStatus("Selected Cipher Suite: " + CipherSuiteInfo);
                 // The bytes read here are consumed from the input and then replaced by the engine
                 // value on the next line.
                 SecretA = Input.ReadBytes(Index);
@@ -198,7 +198,7 @@ namespace CloudStorage
                 Message.WriteUInt16(Extensions.GetLength());
                 Message.Write(Extensions.ToArray());
                 await Engine.jQ(Message);
-                Engine.jE("Encrypted Extensions message sent");
+                Engine.ReportSslStatus("Encrypted Extensions message sent");
             }
 
             void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)
@@ -396,7 +396,7 @@ namespace CloudStorage
             private async Task RunAsync()
             {
                 HelloRetryRequested = false;
-                Engine.jE("ServerHello message received");
+                Engine.ReportSslStatus("ServerHello message received");
                 // A state other than 0 means this hello arrived out of order; the handler is
                 // invoked before parsing.
                 if (Engine.buo != 0)
@@ -457,7 +457,7 @@ namespace CloudStorage
                     {
                         await Engine.c(70, "Invalid version.");
                     }
-                    Engine.jE(ClientHandshake.IS(Version));
+                    Engine.ReportSslStatus(ClientHandshake.IS(Version));
                     // The session id is a one-byte length followed by that many bytes, so it costs
                     // its length plus 1.
                     Engine.bun.J = Input.ReadBytes(Input.ReadUInt8());
@@ -477,7 +477,7 @@ namespace CloudStorage
                     {
                         await Engine.c(47, "Cipher suite invalid.");
                     }
-                    Engine.jE("Selected cipher suite: " + CipherSuiteNames.K(CipherSuiteId));
+                    Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.K(CipherSuiteId));
                     Engine.bun.iir.v(CipherSuiteId);
                     Engine.bun.c.v(CipherSuiteId);
                     CompressionMethod = Input.ReadUInt8();
@@ -531,7 +531,7 @@ namespace CloudStorage
                                             await Engine.c(47, "The server sent more than one server_share entry.");
                                         }
                                         GroupId = Input.ReadInt16();
-                                        Engine.jE("Selected Group: " + HostNameMatcher.l(GroupId));
+                                        Engine.ReportSslStatus("Selected Group: " + HostNameMatcher.l(GroupId));
                                         KeyLength = Input.ReadInt16();
                                         KeyExchangeKey = Input.ReadBytes(KeyLength);
                                         Engine.cQ("group_key", KeyExchangeKey);
@@ -663,8 +663,8 @@ namespace CloudStorage
                     ExtensionLength = Input.ReadInt16();
                     Engine.S(Input, ExtensionLength);
                 }
-                Engine.jE(ClientHandshake.IS(Engine.bun.iij));
-                Engine.jE("Selected " + Engine.bun.iir.J + " cipher suite");
+                Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.iij));
+                Engine.ReportSslStatus("Selected " + Engine.bun.iir.J + " cipher suite");
                 Engine.buo = 1;
                 Engine.l = false;
                 // An empty session id never resumes; a non-empty one that the cache accepts
@@ -680,11 +680,11 @@ namespace CloudStorage
                         // non-empty.
                         if (Engine.bvn.Length > 0 && Engine.bun.iij != 772)
                         {
-                            Engine.H("CLIENT_RANDOM", Engine.bun.C, Engine.bun.iil);
+                            Engine.AppendToLog("CLIENT_RANDOM", Engine.bun.C, Engine.bun.iil);
                         }
                         if (Engine.bum == null) Engine.bum = Engine.bun; else Engine.bum.D(Engine.bun);
                         Engine.l = true;
-                        Engine.jE("Resuming previous SSL session.");
+                        Engine.ReportSslStatus("Resuming previous SSL session.");
                     }
                 }
             }

@@ -81,7 +81,7 @@ namespace CloudStorage {
                         while (listLength > 0) {
                             int nameLength = reader.ReadUInt8();
                             if (NegotiatedProtocol.Length > 0) NegotiatedProtocol += ",";
-                            NegotiatedProtocol += StringUtil2.VY(reader.ReadBytes(nameLength));
+                            NegotiatedProtocol += StringUtil2.GetString(reader.ReadBytes(nameLength));
                             // Each name has a one-byte length prefix, so a two-character name uses
                             // 3 bytes of the list. Several names are joined with commas in
                             // NegotiatedProtocol.

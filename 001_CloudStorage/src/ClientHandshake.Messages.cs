@@ -230,21 +230,21 @@ namespace CloudStorage
           await pW();
           break;
         default:
-          jE("Unexpected Handshake message: " + messageType.ToString());
+          ReportSslStatus("Unexpected Handshake message: " + messageType.ToString());
           break;
       }
     }
 
     internal async Task b(ByteReader buffer, int reserved)
     {
-      jE("HelloRequest message received; server wants to renegotiate connection");
+      ReportSslStatus("HelloRequest message received; server wants to renegotiate connection");
       // Renegotiation is only considered when buo is 10. In any other state the request is logged
       // and nothing else happens.
       if (buo == 10)
       {
         if (!K())
         {
-          jE("Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
+          ReportSslStatus("Renegotiate is disabled. Send NO_RENEGOTIATION alert message.");
           await cM(1, 100);
         }
         else

@@ -7,7 +7,7 @@ namespace CloudStorage
     {
         public async global::System.Threading.Tasks.Task OnCertificate(ByteReader reader, int startIndex)
         {
-            jE("Certificate message received");
+            ReportSslStatus("Certificate message received");
 
             if (bvp)
             {
@@ -96,7 +96,7 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnCertificateVerify(ByteReader reader, int sequence)
         {
-            jE("CertificateVerify message received");
+            ReportSslStatus("CertificateVerify message received");
             if (buo != 4)
                 await IV("CertificateVerify");
             string sigAlgName = "";
@@ -108,7 +108,7 @@ namespace CloudStorage
                 else
                     sigAlgName = IT(sigScheme);
                 if (bvj)
-                    Iz("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
+                    LogMessage("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
             }
             byte[] signature = reader.ReadBytes(reader.ReadInt16());
             cQ("signature", signature);
@@ -150,7 +150,7 @@ namespace CloudStorage
             }
             if (!bun.Ay(toVerify, signature, sigAlgName))
             {
-                jE("Could not validate client certificate verify message");
+                ReportSslStatus("Could not validate client certificate verify message");
                 throw new ApiException(276, "Could not verify certificate verify signature");
             }
             buo = 8;
@@ -158,7 +158,7 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnServerKeyExchange(ByteReader reader, int index)
         {
-            jE("ServerKeyExchange message received");
+            ReportSslStatus("ServerKeyExchange message received");
 
             if (buo != 1)
                 await IV("ServerKeyExchange");
@@ -189,7 +189,7 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnCertificateRequest13(ByteReader reader, int remainingLength)
         {
-            jE("CertificateRequest message received");
+            ReportSslStatus("CertificateRequest message received");
             if (buo != 31)
             {
                 await IV("CertificateRequest");
@@ -258,12 +258,12 @@ namespace CloudStorage
                         await c(109, "No matching signature scheme.");
                     }
                     if (bvj)
-                        Iz("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(selectedScheme));
+                        LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(selectedScheme));
                     bun.Q = selectedScheme;
                 }
                 else
                 {
-                    jE("Unknown extention \"" + schemeListLength + "\" in the CertificateRequest, ignore it.");
+                    ReportSslStatus("Unknown extention \"" + schemeListLength + "\" in the CertificateRequest, ignore it.");
                 }
             }
             // State 3 then lets OnCertificate accept the server certificate.
@@ -273,7 +273,7 @@ namespace CloudStorage
 
         public async global::System.Threading.Tasks.Task OnCertificateRequest(ByteReader reader, int index)
         {
-            jE("CertificateRequest message received");
+            ReportSslStatus("CertificateRequest message received");
             if (buo != 1)
             {
                 await IV("CertificateRequest");
@@ -299,7 +299,7 @@ namespace CloudStorage
             if (curveType == 3)
             {
                 int namedCurve = reader.ReadInt16() & 65535;
-                jE("Selected Group: " + HostNameMatcher.l(namedCurve));
+                ReportSslStatus("Selected Group: " + HostNameMatcher.l(namedCurve));
                 byte[] pointBytes = reader.ReadBytes(reader.ReadUInt8() & 255);
                 EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
                 ecParams.C(namedCurve, false);
@@ -358,7 +358,7 @@ namespace CloudStorage
                     {
                         // An unknown code is only logged; hashName keeps its earlier default and
                         // verification still runs with it.
-                        jE("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(sigAlgCode));
+                        ReportSslStatus("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(sigAlgCode));
                     }
                 }
                 await S(publicKey, reader, hashName, useSha2);
@@ -411,7 +411,7 @@ namespace CloudStorage
                         hashName = "SHA512";
                     else
                     {
-                        jE("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                        ReportSslStatus("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
                     }
                 }
                 await S(signature, reader, hashName, false);

@@ -36,7 +36,7 @@ namespace CloudStorage {
 				index = fragment.ReadInt16();
 			}
 			if (this.bvk) {
-				this.E(fragment, buffer.GetLength() > 0 ? buffer : null, false);
+				this.LogRecord(fragment, buffer.GetLength() > 0 ? buffer : null, false);
 			}
 			switch (type) {
 			case 22:
@@ -151,9 +151,9 @@ namespace CloudStorage {
 						}
 						byte realContentType = plain[plain.Length - padding - 1];
 						if (this.bvj) {
-							this.Iz(string.Concat("Data realContentType:", realContentType.ToString()));
+							this.LogMessage(string.Concat("Data realContentType:", realContentType.ToString()));
 						}
-						plain = StringUtil2.U(plain, 0, plain.Length - padding - 1);
+						plain = StringUtil2.Copy(plain, 0, plain.Length - padding - 1);
 						output.WriteByte(realContentType);
 					} else {
 						output.WriteByte(contentType);
@@ -164,7 +164,7 @@ namespace CloudStorage {
 					output.Write(plain);
 				} catch (System.Exception exception) {
 					if (this.bvj) {
-						this.Iz(string.Concat("AEAD decrypt failed. (", ApiException.ErrorMessage(exception), ")"));
+						this.LogMessage(string.Concat("AEAD decrypt failed. (", ApiException.ErrorMessage(exception), ")"));
 					}
 					await this.cM(2, 20);
 					throw new ApiException(286, "AEAD decrypt failed.");
@@ -270,7 +270,7 @@ namespace CloudStorage {
 			written = await this.j(bytes, offset, count);
 			if (written < count) {
 				// Only the unwritten tail is kept, to be sent by the next write or flush.
-				this.bva = StringUtil2.U(bytes, offset + written, count - written);
+				this.bva = StringUtil2.Copy(bytes, offset + written, count - written);
 			} else {
 				this.bva = null;
 			}
@@ -295,7 +295,7 @@ namespace CloudStorage {
 			}
 			if (description == 0) {
 				await this.pO();
-				this.jE("Received ALERT_CLOSE_NOTIFY, closing SSL connection");
+				this.ReportSslStatus("Received ALERT_CLOSE_NOTIFY, closing SSL connection");
 				// A closing message is attempted only if the connection is not already in state
 				// 20. Its failure is ignored, because the connection is closing anyway.
 				if (this.buo != 20) {
@@ -308,7 +308,7 @@ namespace CloudStorage {
 			} else if (level == 2) {
 				await this.jH(new ApiException(286, string.Concat("Received fatal alert: ", alertName)));
 			} else {
-				this.jE(string.Concat("Warning Alert: ", alertName));
+				this.ReportSslStatus(string.Concat("Warning Alert: ", alertName));
 			}
 		}
 	}

@@ -200,7 +200,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					this.Owner.jE("CertificateRequest message sent");
+					this.Owner.ReportSslStatus("CertificateRequest message sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					Message = null;
@@ -307,7 +307,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					Owner.jE("ServerKeyExchange message with Diffie-Hellman keys sent");
+					Owner.ReportSslStatus("ServerKeyExchange message with Diffie-Hellman keys sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					this.HashContext = null;
@@ -404,7 +404,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					Owner.jE("ServerKeyExchange message with ephemeral RSA keys sent");
+					Owner.ReportSslStatus("ServerKeyExchange message with ephemeral RSA keys sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					RsaParams = default(System.Security.Cryptography.RSAParameters);
@@ -469,7 +469,7 @@ namespace CloudStorage {
 							// 400-byte entry needs 16402, so the list ends there. Later entries
 							// are dropped rather than split.
 							if (Message.GetPosition() + CaBytes.Length + 2 > 0x4000) {
-								Owner.jE("CA certificates list exceeds 16K. The list will be truncated.");
+								Owner.ReportSslStatus("CA certificates list exceeds 16K. The list will be truncated.");
 								break;
 							}
 
@@ -496,7 +496,7 @@ namespace CloudStorage {
 					awaiter.GetResult();
 					// Records the new handshake stage only after the send has completed.
 					Owner.buo = 3;
-					Owner.jE("CertificateRequest message sent");
+					Owner.ReportSslStatus("CertificateRequest message sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					Message = null;
@@ -561,7 +561,7 @@ namespace CloudStorage {
 					}
 					Owner.bum.c = Owner.bun.c;
 					Owner.bum.c.v();
-					Owner.jE("ChangeCipherSpec message sent. Switching write context");
+					Owner.ReportSslStatus("ChangeCipherSpec message sent. Switching write context");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					Message = null;
@@ -615,7 +615,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					Owner.jE("ClientKeyExchange message with encrypted pre-master-secret sent");
+					Owner.ReportSslStatus("ClientKeyExchange message with encrypted pre-master-secret sent");
 					Owner.Ia(PreMasterSecret);
 				} catch (System.Exception ex) {
 					this.State = -2;
@@ -729,7 +729,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					Owner.jE("Finished message sent");
+					Owner.ReportSslStatus("Finished message sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					VerifyData = null;
@@ -779,7 +779,7 @@ namespace CloudStorage {
 						if (Owner.bur == null) {
 							Message.WriteUInt24(0);
 							if (Owner.bun.M && Owner.bun.x) {
-								Owner.jE("Client certificate is not specified.");
+								Owner.ReportSslStatus("Client certificate is not specified.");
 							}
 						} else {
 							ChainMessage = new ByteReader();
@@ -788,7 +788,7 @@ namespace CloudStorage {
 								Chain = Owner.bur.l(Owner.bvl);
 							} catch (ApiException error) {
 								ChainError = error;
-								Owner.j(0x117, "Could not get certificate chain for our certificate");
+								Owner.RaiseAlert(0x117, "Could not get certificate chain for our certificate");
 								Chain = new CertificateHandle[1]
 								{
 									Owner.bur
@@ -840,7 +840,7 @@ namespace CloudStorage {
 					}
 					awaiter.GetResult();
 					if (Owner.bur != null) {
-						Owner.jE("Certificate sent to peer");
+						Owner.ReportSslStatus("Certificate sent to peer");
 					}
 				} catch (System.Exception ex) {
 					this.State = -2;
@@ -936,7 +936,7 @@ namespace CloudStorage {
 						state = this.State = -1;
 					}
 					awaiter.GetResult();
-					Owner.jE("ServerKeyExchange message with Elliptic Curve Diffie-Hellman keys sent");
+					Owner.ReportSslStatus("ServerKeyExchange message with Elliptic Curve Diffie-Hellman keys sent");
 				} catch (System.Exception ex) {
 					this.State = -2;
 					EcdhParams = null;

@@ -46,7 +46,7 @@ namespace CloudStorage
                 {
                     // An unknown code is only logged, and the default hash chosen earlier stays in
                     // effect.
-                    jE("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                    ReportSslStatus("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
                 }
             }
             await S(exponentBytes, input, hashAlgorithm, false);
@@ -56,7 +56,7 @@ namespace CloudStorage
 
         private async Task ServerHelloDoneProcessor(int sequence)
         {
-            jE("ServerHelloDone message received");
+            ReportSslStatus("ServerHelloDone message received");
             // State 8 marks that ServerHelloDone has arrived. The Finished and ClientKeyExchange
             // checks both test for it.
             buo = 8;
@@ -106,7 +106,7 @@ namespace CloudStorage
                 await cM(2, 40);
                 throw new ApiException(286, "Could not verify the Finished message received");
             }
-            jE("Finished message received and verified successfully");
+            ReportSslStatus("Finished message received and verified successfully");
         }
 
         private async Task ClientKeyExchangeSender(ByteReader writer, int protocolVersion)
@@ -192,7 +192,7 @@ namespace CloudStorage
             CollectionUtil.j(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
             CollectionUtil.j(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
             CollectionUtil.j(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
-            jE(summary);
+            ReportSslStatus(summary);
             // State 10 means the handshake is finished. The transcript buffer is released because
             // it is no longer needed.
             bup = null;
@@ -205,7 +205,7 @@ namespace CloudStorage
         {
             // Alert level 2 with description 10 is sent before aborting.
             await cM(2, 10);
-            jE("Unexpected " + messageName + " message received from peer. Aborting.");
+            ReportSslStatus("Unexpected " + messageName + " message received from peer. Aborting.");
             throw new ApiException(276, messageName);
         }
 
@@ -232,7 +232,7 @@ namespace CloudStorage
             writer.WriteByte((byte)1);
             bun.iik = CO();
             writer.WriteInt16(bun.iik);
-            jE(Cf());
+            ReportSslStatus(Cf());
             int[] cipherSuites = CipherSuiteNames.C(buz, bun.iik, bvg, buw, CharsetHolder.awi);
             byte[] random = bun.J;
             if (random == null)
@@ -248,7 +248,7 @@ namespace CloudStorage
             {
                 writer.WriteUInt24(cipherSuites[index]);
             }
-            jE(In(cipherSuites));
+            ReportSslStatus(In(cipherSuites));
             writer.Write(random);
             // The 16 bytes here are cleared and then written in the same step that sends them, so
             // the hello always carries 16 zero bytes.
@@ -268,7 +268,7 @@ namespace CloudStorage
             // the Finished hash covers only the body.
             bup.Write(writer.GetArray(), 2, writer.GetLength() - 2);
             await jK(writer);
-            jE("ClientHello (SSL2) message sent");
+            ReportSslStatus("ClientHello (SSL2) message sent");
         }
 
         private async Task ClientHelloSender()
@@ -291,15 +291,15 @@ namespace CloudStorage
             }
             // Under TLS 1.3, the suite list is built for 772 whatever version is offered.
             N = CipherSuiteNames.C(buz, U() ? 772 : bun.iik, bvg, buw, CharsetHolder.awi);
-            jE(Cf());
-            jE(In(N));
+            ReportSslStatus(Cf());
+            ReportSslStatus(In(N));
             ByteReader writer = ph();
             if (bvj)
             {
                 cQ("ClientHello", writer.ToArray());
             }
             await jQ(writer);
-            jE("ClientHello message sent");
+            ReportSslStatus("ClientHello message sent");
         }
 
         private async Task ServerHelloSender(CryptoUtils parameters)
@@ -370,14 +370,14 @@ namespace CloudStorage
             {
                 cQ("ServerHello", writer.ToArray());
             }
-            jE("ServerHello message sent");
+            ReportSslStatus("ServerHello message sent");
         }
 
         private async Task ServerHelloDoneSender()
         {
             ByteReader writer = ja(14);
             await jQ(writer);
-            jE("ServerHelloDone message sent");
+            ReportSslStatus("ServerHelloDone message sent");
         }
     }
 }

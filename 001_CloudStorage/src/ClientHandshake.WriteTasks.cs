@@ -195,7 +195,7 @@ namespace CloudStorage
             // given null. Offset and Remaining are advanced only after the send completes.
             if (this.ContentType == 2 && this.Owner.bwb != null)
             {
-              this.Chunk = StringUtil2.U(this.Data, this.Offset, this.ChunkSize);
+              this.Chunk = StringUtil2.Copy(this.Data, this.Offset, this.ChunkSize);
               this.Owner.bwb.yR(this.Chunk);
               this.Chunk = (byte[]) null;
             }
@@ -254,7 +254,7 @@ namespace CloudStorage
               }
               awaiter.GetResult();
               if (this.Owner.bvk)
-                this.Owner.E(this.AlertRecord, null, true);
+                this.Owner.LogRecord(this.AlertRecord, null, true);
             }
             else
             {
@@ -277,7 +277,7 @@ namespace CloudStorage
             this.State = -1;
             awaiter.GetResult();
             if (num == 0 && this.Owner.bvk)
-              this.Owner.E(this.AlertRecord, null, true);
+              this.Owner.LogRecord(this.AlertRecord, null, true);
           }
         }
         catch (Exception ex)
@@ -356,7 +356,7 @@ namespace CloudStorage
               // E is called only after a plaintext write; the encrypted path leaves that to the
               // encryption task, which calls E itself.
               if (this.Owner.bvk)
-                this.Owner.E(this.Record, null, true);
+                this.Owner.LogRecord(this.Record, null, true);
             }
           }
           else
@@ -366,7 +366,7 @@ namespace CloudStorage
             this.State = -1;
             awaiter.GetResult();
             if (num == 1 && this.Owner.bvk)
-              this.Owner.E(this.Record, null, true);
+              this.Owner.LogRecord(this.Record, null, true);
           }
         }
         catch (Exception ex)
@@ -704,7 +704,7 @@ namespace CloudStorage
           // Reached on both the direct path and after resuming from either await; OutputRecord
           // stays set until the final cleanup, so it is still available here.
           if (this.Owner.bvk)
-            this.Owner.E(this.Input, this.OutputRecord, true);
+            this.Owner.LogRecord(this.Input, this.OutputRecord, true);
         }
         catch (Exception ex)
         {
@@ -914,7 +914,7 @@ namespace CloudStorage
                   if (this.NameLength > 0 && this.Owner.bvf.Length > 0)
                     this.Owner.bvf += ",";
                   if (this.NameLength > 0)
-                    this.Owner.bvf = this.Owner.bvf + StringUtil2.VY(this.Reader.ReadBytes(this.NameLength));
+                    this.Owner.bvf = this.Owner.bvf + StringUtil2.GetString(this.Reader.ReadBytes(this.NameLength));
                   this.Cursor += this.NameLength + 1;
                 }
                 break;

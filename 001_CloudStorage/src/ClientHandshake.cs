@@ -347,7 +347,7 @@ namespace CloudStorage
 			limit = System.Math.Min(pendingOutput.Length, limit);
 			System.Array.Copy(pendingOutput, 0, rpms, offset, limit);
 			if (limit < pendingOutput.Length) {
-				pendingOutput = StringUtil2.U(pendingOutput, limit, pendingOutput.Length - limit);
+				pendingOutput = StringUtil2.Copy(pendingOutput, limit, pendingOutput.Length - limit);
 			} else {
 				// Clearing the buffer makes HasPendingOutput return false once everything has been
 				// read.

@@ -375,7 +375,7 @@ namespace CloudStorage {
 				collected.Append(chunk, 0, read);
 			}
 			// The whole input is held in memory before decoding.
-			string text = StringUtil2.VY(collected.ToArray());
+			string text = StringUtil2.GetString(collected.ToArray());
 			for (int index = 0; index < text.Length; index++) {
 				char ch = text[index];
 				int value = ch;

@@ -18,7 +18,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             received.Append(chunk, 0, count);
         }
 
-        string text = StringUtil2.VY(received.ToArray());
+        string text = StringUtil2.GetString(received.ToArray());
         TextBuilder result = new TextBuilder();
         TextBuilder entity = new TextBuilder();
         bool inEntity = false;

@@ -42,7 +42,7 @@ namespace CloudStorage {
                 ReportProgress();
                 input.Append(chunk, 0, read);
             }
-            string text = StringUtil2.VY(input.ToArray());
+            string text = StringUtil2.GetString(input.ToArray());
             // holds the decoded text
             TextBuilder decoded = new TextBuilder();
             TextBuilder entity = new TextBuilder();

@@ -61,7 +61,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Clears the error kept from an earlier operation.</summary>
-		protected void G() { D(null); }
+		protected void G() { SetPendingError(null); }
 		/// <summary>One polling step of a wait: throws the error kept by the receive side first.</summary>
 		protected async Task k() {
 			await CheckIdleAsync(0);

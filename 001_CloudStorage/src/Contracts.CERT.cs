@@ -404,7 +404,7 @@ namespace CloudStorage {
 		/// <summary>An extendedKeyUsage value as comma-separated OIDs.</summary>
 		public static string Qv(byte[] data) { return CertHelper.tQ(data); }
 		/// <summary>DER data as PEM text of a certificate.</summary>
-		public static string CertificatePem(byte[] data) { return StringUtil2.VY(StringUtil2.b(data, "CERTIFICATE")); }
+		public static string CertificatePem(byte[] data) { return StringUtil2.GetString(StringUtil2.b(data, "CERTIFICATE")); }
 		/// <summary>The DER data of a PEM block with a label.</summary>
 		public static byte[] Qv(string text, string label) {
 			string begin = "-----BEGIN " + label + "-----", end = "-----END " + label + "-----";

@@ -122,7 +122,7 @@ namespace CloudStorage {
 		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
 		/// <summary>The number of children of the selected JSON node.</summary>
 		public new int C() { return ResponseJson.Lm(); }
-		public void ClearError() { D(null); }
+		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
 		public Task f(string name, string value, int type) {
 			if (type == 1) RequestJson.Raw(name, value);

@@ -85,7 +85,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>A new request starts: an error kept from the last one is dropped.</summary>
-		internal virtual void ResetCounters() { D(null); }
+		internal virtual void ResetCounters() { SetPendingError(null); }
 		/// <summary>Clears the request's files, range and response target.</summary>
 		public virtual void ResetState() {
 			j = "";

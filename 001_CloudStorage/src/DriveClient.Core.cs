@@ -105,21 +105,21 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "docx") == 0) {
+                    if (CompareNamesExact(format.GetText(), "docx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
-                    } else if (p(format.GetText(), "epub") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "epub") == 0) {
                         mimeType.Set("application/epub+zip");
-                    } else if (p(format.GetText(), "htm") == 0 || p(format.GetText(), "html") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "htm") == 0 || CompareNamesExact(format.GetText(), "html") == 0) {
                         mimeType.Set("text/html");
-                    } else if (p(format.GetText(), "odt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "odt") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.text");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "rtf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "rtf") == 0) {
                         mimeType.Set("application/rtf");
-                    } else if (p(format.GetText(), "txt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "txt") == 0) {
                         mimeType.Set("text/plain");
-                    } else if (p(format.GetText(), "zip") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "zip") == 0) {
                         mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for DocsExportFormat setting.");
@@ -135,13 +135,13 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "jpg") == 0 || p(format.GetText(), "jpeg") == 0) {
+                    if (CompareNamesExact(format.GetText(), "jpg") == 0 || CompareNamesExact(format.GetText(), "jpeg") == 0) {
                         mimeType.Set("image/jpeg");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "png") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "png") == 0) {
                         mimeType.Set("image/png");
-                    } else if (p(format.GetText(), "svg") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "svg") == 0) {
                         mimeType.Set("");
                     } else {
                         throw new ApiException(202, "Invalid value set for DrawingsExportFormat setting.");
@@ -163,17 +163,17 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "csv") == 0) {
+                    if (CompareNamesExact(format.GetText(), "csv") == 0) {
                         mimeType.Set("text/csv");
-                    } else if (p(format.GetText(), "ods") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "ods") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.spreadsheet");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "tsv") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "tsv") == 0) {
                         mimeType.Set("text/tab-separated-values");
-                    } else if (p(format.GetText(), "xlsx") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "xlsx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet");
-                    } else if (p(format.GetText(), "zip") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "zip") == 0) {
                         mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for SheetsExportFormat setting.");
@@ -189,13 +189,13 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "odp") == 0) {
+                    if (CompareNamesExact(format.GetText(), "odp") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.presentation");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "pptx") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pptx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.presentationml.presentation");
-                    } else if (p(format.GetText(), "txt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "txt") == 0) {
                         mimeType.Set("text/plain");
                     } else {
                         throw new ApiException(202, "Invalid value set for SlidesExportFormat setting.");

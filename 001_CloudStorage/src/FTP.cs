@@ -21,7 +21,7 @@ namespace CloudStorage {
             awaiter=Awaiter;Awaiter=default(System.Runtime.CompilerServices.TaskAwaiter);State=i=-1;
           }
           awaiter.GetResult();
-          Owner.jE("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
+          Owner.ReportSslStatus("ClientKeyExchange message with Elliptic Curve Diffie-Hellman public key sent");
           // The value from uQ() is passed to Iy unchanged here, while the DH path passes it
           // through CryptoUtils.F first.
           Buffer=Owner.bun.j.uQ();
@@ -68,7 +68,7 @@ namespace CloudStorage {
             awaiter=PendingAwaiter;PendingAwaiter=default(System.Runtime.CompilerServices.TaskAwaiter);State=i=-1;
           }
           awaiter.GetResult();
-          Owner.jE("ClientKeyExchange message with Diffie-Hellman public key sent");
+          Owner.ReportSslStatus("ClientKeyExchange message with Diffie-Hellman public key sent");
           PreMasterSecret=Owner.bun.j.uQ();
           // Iy receives the transformed secret, but Ia receives the raw one.
           Owner.Iy(CryptoUtils.F(PreMasterSecret));
@@ -179,7 +179,7 @@ namespace CloudStorage {
               // form one bundle; an empty list gives an empty bundle.
               for(this.Index=0;this.Index<this.Certificates.Count;this.Index++) {
                 if(CertificatePem.Length>0) {CertificatePem+="\r\n";}
-                ParsedCertificates.Add((object)StringUtil2.VY(StringUtil2.b((byte[])this.Certificates[this.Index],"CERTIFICATE")));
+                ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.b((byte[])this.Certificates[this.Index],"CERTIFICATE")));
                 CertificatePem+=(string)ParsedCertificates[this.Index];
               }
               CheckRevocation=Owner.bvo.U();
@@ -199,16 +199,16 @@ namespace CloudStorage {
             ResultCode=AwaitedResult;
             // Success is logged only when revocation checking was requested and the result equals
             // iie.
-            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.iie)Owner.jE("OCSP/CRL check OK.");
+            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.iie)Owner.ReportSslStatus("OCSP/CRL check OK.");
             // A non-empty error status is reported through j with code 280. Processing continues
             // after that call, as shown here.
             if(!StringUtil2.IsNullOrEmpty(ErrorStatus[0])) {
-              Owner.j(280,ErrorStatus[0]);
+              Owner.RaiseAlert(280,ErrorStatus[0]);
             }
             // Result 280 stops validation immediately with an ApiException, before the final g or
             // m decision.
             if(ResultCode==280u) {
-              Owner.jE(this.Messages[0]);
+              Owner.ReportSslStatus(this.Messages[0]);
               throw new ApiException(280,this.Messages[0]);
             }
             Party=Owner.buk?"Server":"Client";
@@ -216,8 +216,8 @@ namespace CloudStorage {
             // or m below makes the final accept or reject decision.
             if(!(ResultCode==HostNameMatcher.iie)) {
               ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.W((long)ResultCode,4,true)," ",this.Messages[0]});
-              Owner.jE(ErrorMessage);
-              Owner.j(280,ErrorMessage);
+              Owner.ReportSslStatus(ErrorMessage);
+              Owner.RaiseAlert(280,ErrorMessage);
               ErrorMessage=null;
             }
             this.IsValid=false;
@@ -237,7 +237,7 @@ namespace CloudStorage {
           }
           if(!this.IsValid) {
             alertAwaiter.GetResult();
-            Owner.jE(string.Concat(Party," certificate validation failed. Aborting connection..."));
+            Owner.ReportSslStatus(string.Concat(Party," certificate validation failed. Aborting connection..."));
             throw new ApiException(280,string.Concat(Party," certificate validation failed. Connection aborted."));
           }
           result=this.IsValid;

@@ -390,7 +390,7 @@ namespace CloudStorage
 					throw new ApiException(602, "You must set TransferredRequest to On first.");
 				if (request.IsQuery())
 				{
-					result = StringUtil2.VY(c) + StringUtil2.VY(fqq.ToArray());
+					result = StringUtil2.GetString(c) + StringUtil2.GetString(fqq.ToArray());
 				}
 				else
 				{

@@ -225,7 +225,7 @@ namespace CloudStorage
                         var dataFrame = new DataFrame();
                         // A full chunk is sent as it is. A short chunk is first copied down to its
                         // real length.
-                        dataFrame.S(length == chunk.Length ? chunk : StringUtil2.U(chunk, 0, length));
+                        dataFrame.S(length == chunk.Length ? chunk : StringUtil2.Copy(chunk, 0, length));
                         await SendFrameAsync(streamId, dataFrame, -1, length < chunk.Length);
                     }
                 }
@@ -403,7 +403,7 @@ namespace CloudStorage
                             // It is read from a copy that starts at index 1, so the bytes it used
                             // are then taken off offset and length, together with the type byte
                             // removed below.
-                            var pushHeader = new PacketBuffer2(StringUtil2.U(data, 1, data.Length - 1));
+                            var pushHeader = new PacketBuffer2(StringUtil2.Copy(data, 1, data.Length - 1));
                             var pushId = pushHeader.ReadVarInt();
                             CollectionUtil.j(pushStreams, streamId, pushId);
                             WriteLog(3, "Peer Push Stream opened(id=" + streamId + ", push id=" + pushId + ")", "Info");
@@ -485,7 +485,7 @@ namespace CloudStorage
             catch (Exception ex)
             {
                 WriteLog(1, "Error: " + ApiException.ErrorMessage(ex), "Info");
-                sender.D(ex);
+                sender.SetPendingError(ex);
             }
         }
 
@@ -670,7 +670,7 @@ namespace CloudStorage
             if (code > 0 && code != 256)
             {
                 var error = new ApiException(code, description);
-                sender.D(error);
+                sender.SetPendingError(error);
             }
             await sender.s(code, description);
         }

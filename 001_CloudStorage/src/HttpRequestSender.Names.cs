@@ -295,7 +295,7 @@ namespace CloudStorage {
 			if (error != null) FireError(error.GetCode(), error.GetMessage());
 		}
 		private void RecordError(ApiException error) { N(error); }
-		private void OnParseError(ApiException error) { D(error); }
+		private void OnParseError(ApiException error) { SetPendingError(error); }
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
 		protected internal bool Y() {
@@ -470,10 +470,10 @@ namespace CloudStorage {
 		private void CleanupResponse() { CloseResponseTarget(); }
 		private async Task OnTransferCompleteAsync(ApiException error) {
 			CloseResponseTarget();
-			if (error != null) D(error);
+			if (error != null) SetPendingError(error);
 		}
 		private async Task OnRequestStreamAsync(ApiException error) {
-			if (error != null) D(error);
+			if (error != null) SetPendingError(error);
 		}
 
 		// The names the HTTP/3 session calls.

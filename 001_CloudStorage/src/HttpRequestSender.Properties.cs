@@ -228,7 +228,7 @@ namespace CloudStorage
 					catch (ApiException)
 					{
 					}
-					this.D(ex);
+					this.SetPendingError(ex);
 				}
 			}
 			else if (name.StartsWith("transfer-encoding", StringComparison.Ordinal))
@@ -366,7 +366,7 @@ namespace CloudStorage
 							// Digest restarts only while bodyOffset is 0.
 							if (this.bodyOffset == 0)
 							{
-								this.D(null);
+								this.SetPendingError(null);
 								restarted = true;
 							}
 						}
@@ -383,7 +383,7 @@ namespace CloudStorage
 								// certificatePassword holds a value.
 								if (this.ProxySettings.k.Length == 0 || this.certificatePassword.Length != 0)
 								{
-									this.D(null);
+									this.SetPendingError(null);
 									restarted = true;
 								}
 
@@ -396,7 +396,7 @@ namespace CloudStorage
 							{
 								if (this.authorization.Length == 0 || this.certificatePassword.Length != 0)
 								{
-									this.D(null);
+									this.SetPendingError(null);
 									restarted = true;
 									// The server path touches closeConnection only on restart.
 									closeConnection[0] = false;
@@ -588,7 +588,7 @@ namespace CloudStorage
 		{
 			// emptyBytes is replaced by the result of StringUtil2.U, and its current content is
 			// not passed in.
-			this.emptyBytes = StringUtil2.U(data, offset, count);
+			this.emptyBytes = StringUtil2.Copy(data, offset, count);
 		}
 
 		public virtual string GetConnectionName()

@@ -52,7 +52,7 @@ namespace CloudStorage
               }
               catch (ApiException HeaderError)
               {
-                D(HeaderError);
+                SetPendingError(HeaderError);
                 N(HeaderError);
               }
             }
@@ -125,7 +125,7 @@ namespace CloudStorage
             {
               // Setting fol to 0 stops any further body writes after a failed copy.
               fol = 0;
-              D(ReadError);
+              SetPendingError(ReadError);
               N(ReadError);
             }
           }
@@ -227,7 +227,7 @@ namespace CloudStorage
                     }
                     catch (ApiException HeaderError)
                     {
-                      D(HeaderError);
+                      SetPendingError(HeaderError);
                       N(HeaderError);
                     }
                   }
@@ -299,7 +299,7 @@ namespace CloudStorage
                   catch (ApiException)
                   {
                   }
-                  D(ChunkError);
+                  SetPendingError(ChunkError);
                 }
               }
               else
@@ -307,7 +307,7 @@ namespace CloudStorage
                 // An empty chunk-size line reports error 164, and the state is not advanced.
                 ApiException ChunkSizeError = new ApiException(164, "Illegal or missing hexadecimal sequence in chunked-encoding.");
                 FireError(ChunkSizeError.GetCode(), ChunkSizeError.GetMessage());
-                D(ChunkSizeError);
+                SetPendingError(ChunkSizeError);
                 ChunkSizeError = null;
               }
             }
@@ -424,7 +424,7 @@ namespace CloudStorage
                     // Same as in phase 2: after a failed copy, fol 0 stops further writes for the
                     // rest of the body.
                     fol = 0;
-                    D(CopyError);
+                    SetPendingError(CopyError);
                     N(CopyError);
                   }
                 }
@@ -497,7 +497,7 @@ namespace CloudStorage
               {
                 ApiException ChunkError = new ApiException(164, "Malformed encoding found in chunked-encoding.");
                 FireError(ChunkError.GetCode(), ChunkError.GetMessage());
-                D(ChunkError);
+                SetPendingError(ChunkError);
                 ChunkError = null;
               }
               fok = 2;

@@ -117,14 +117,14 @@ namespace CloudStorage
 						t(fpe, flags);
 						if (flags[0])
 						{
-							D(null);
+							SetPendingError(null);
 							g(fpe, true);
 							await k();
 						}
 						return flags[0];
 					}
-					D(null);
-					D(new ApiException(310, "There were too many redirects."));
+					SetPendingError(null);
+					SetPendingError(new ApiException(310, "There were too many redirects."));
 					return false;
 				}
 			}
@@ -142,8 +142,8 @@ namespace CloudStorage
 				// reported as error 151.
 				if (maxRedirects != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
 				{
-					D(null);
-					D(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
+					SetPendingError(null);
+					SetPendingError(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
 				}
 			}
 			return false;
@@ -212,12 +212,12 @@ namespace CloudStorage
 						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
 						{
 							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
-							D(new ApiException(160, errorMessage));
+							SetPendingError(new ApiException(160, errorMessage));
 						}
 						else if (foi != 4 && fpv.Length > 0 && fqv.k.Length == 0)
 						{
 							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
-							D(new ApiException(160, proxyErrorMessage));
+							SetPendingError(new ApiException(160, proxyErrorMessage));
 						}
 						else
 						{
@@ -246,7 +246,7 @@ namespace CloudStorage
 					}
 					catch (ApiException failure)
 					{
-						D(new ApiException((Exception)failure));
+						SetPendingError(new ApiException((Exception)failure));
 					}
 					// When the status is listed in frm and fri is set with ef() at 5, the next
 					// pass uses NTLM and a Negotiate header is dropped.
@@ -407,7 +407,7 @@ namespace CloudStorage
 							}
 							frl.W(true);
 							await frl.cL();
-							fpg = StringUtil2.VY(frl.I());
+							fpg = StringUtil2.GetString(frl.I());
 						}
 						else
 						{

@@ -58,7 +58,7 @@ namespace CloudStorage {
 							TokenParts[1] += "=";
 						}
 						try {
-							this.JwtPayload = StringUtil2.VY(StringUtil2.b(TokenParts[1]));
+							this.JwtPayload = StringUtil2.GetString(StringUtil2.b(TokenParts[1]));
 						} catch (Exception) {
 							// If the payload cannot be decoded, claim parsing is skipped. The
 							// access token set above is still kept.

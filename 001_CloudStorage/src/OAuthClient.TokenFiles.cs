@@ -120,7 +120,7 @@ namespace CloudStorage {
               byte[] fileBytes = ChainValidator.Qa(Xi);
               await ab(Xi);
               needsRewrite = false;
-              string fileText = StringUtil2.VY(fileBytes);
+              string fileText = StringUtil2.GetString(fileBytes);
               string grantType = "";
               string clientId = "";
               string clientSecret = "";

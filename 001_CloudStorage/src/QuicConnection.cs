@@ -335,7 +335,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				D(ex);
+				SetPendingError(ex);
 			}
 		}
 

@@ -100,9 +100,9 @@ namespace CloudStorage {
 				retry.J(version);
 				byte[] rest = reader.ReadRest();
 				if (rest.Length < 16) throw new ApiException(-1, "Failed to decode RETRY packet.");
-				retry.Token = StringUtil2.U(rest, 0, rest.Length - 16);
-				retry.Tag = StringUtil2.U(rest, rest.Length - 16, 16);
-				retry.Pseudo = StringUtil2.U(reader.GetArray(), start, reader.GetLength() - start - 16);
+				retry.Token = StringUtil2.Copy(rest, 0, rest.Length - 16);
+				retry.Tag = StringUtil2.Copy(rest, rest.Length - 16, 16);
+				retry.Pseudo = StringUtil2.Copy(reader.GetArray(), start, reader.GetLength() - start - 16);
 				tls.OnRetry(retry);
 				return retry;
 			}
@@ -125,14 +125,14 @@ namespace CloudStorage {
 			if (keys == null) throw new ApiException(-1, "No keys to decrypt the " + K() + " packet.");
 			int pnOffset = reader.GetPosition();
 			if (end - pnOffset < 20) throw new ApiException(-1, "The " + K() + " packet is too short.");
-			byte[] data = StringUtil2.U(reader.GetArray(), start, end - start);
+			byte[] data = StringUtil2.Copy(reader.GetArray(), start, end - start);
 			int pnLength = keys.UnprotectHeader(data, 0, pnOffset - start);
 			long truncated = 0;
 			for (int i = 0; i < pnLength; i++) truncated = truncated << 8 | data[pnOffset - start + i];
 			packetNumber = DecodePacketNumber(tls.GetLargestReceived(uh()), truncated, pnLength * 8);
 			int headerLength = pnOffset - start + pnLength;
-			byte[] header = StringUtil2.U(data, 0, headerLength);
-			byte[] sealedData = StringUtil2.U(data, headerLength, data.Length - headerLength);
+			byte[] header = StringUtil2.Copy(data, 0, headerLength);
+			byte[] sealedData = StringUtil2.Copy(data, headerLength, data.Length - headerLength);
 			byte[] plain = keys.Open(packetNumber, header, sealedData);
 			frames = Frame2.ParseFrames(plain);
 			encodedLength = end - start;
@@ -278,8 +278,8 @@ namespace CloudStorage {
 
 		public byte[] Open(long packetNumber, byte[] header, byte[] sealedData) {
 			if (sealedData.Length < 16) throw new ApiException(-1, "The packet payload is too short.");
-			byte[] body = StringUtil2.U(sealedData, 0, sealedData.Length - 16);
-			byte[] tag = StringUtil2.U(sealedData, sealedData.Length - 16, 16);
+			byte[] body = StringUtil2.Copy(sealedData, 0, sealedData.Length - 16);
+			byte[] tag = StringUtil2.Copy(sealedData, sealedData.Length - 16, 16);
 			try {
 				return aead.Decrypt(Nonce(packetNumber), header, body, tag);
 			}

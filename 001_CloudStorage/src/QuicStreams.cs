@@ -246,8 +246,8 @@ namespace CloudStorage {
 					lost.RemoveAt(0);
 					return again;
 				}
-				lost[0] = new StreamFrame2(id, again.StreamOffset + fit, again.Data.Length - fit, StringUtil2.U(again.Data, fit, again.Data.Length - fit), again.IsFinished());
-				return new StreamFrame2(id, again.StreamOffset, fit, StringUtil2.U(again.Data, 0, fit), false);
+				lost[0] = new StreamFrame2(id, again.StreamOffset + fit, again.Data.Length - fit, StringUtil2.Copy(again.Data, fit, again.Data.Length - fit), again.IsFinished());
+				return new StreamFrame2(id, again.StreamOffset, fit, StringUtil2.Copy(again.Data, 0, fit), false);
 			}
 			long credit = flow.ui();
 			byte[] data;
@@ -257,7 +257,7 @@ namespace CloudStorage {
 				fin = finQueued && count == unsent.Length;
 				if (count == 0 && !(fin && !finSent)) return null;
 				byte[] pending = unsent.ToArray();
-				data = StringUtil2.U(pending, 0, count);
+				data = StringUtil2.Copy(pending, 0, count);
 				unsent.SetLength(0);
 				unsent.Write(pending, count, pending.Length - count);
 			}

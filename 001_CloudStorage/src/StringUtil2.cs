@@ -10,14 +10,13 @@ namespace CloudStorage {
 	/// </summary>
 	internal static partial class StringUtil2 {
 		// ---- byte copies ----
-		public static byte[] U(byte[] data, int offset, int count) {
+		public static byte[] Copy(byte[] data, int offset, int count) {
 			if (data == null) return new byte[0];
 			byte[] r = new byte[count]; Buffer.BlockCopy(data, offset, r, 0, count); return r;
 		}
-		public static byte[] Copy(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] CopyOf(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] CopyRange(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] W(byte[] data) { return data == null ? new byte[0] : U(data, 0, data.Length); }
+		public static byte[] CopyOf(byte[] data, int offset, int count) { return Copy(data, offset, count); }
+		public static byte[] CopyRange(byte[] data, int offset, int count) { return Copy(data, offset, count); }
+		public static byte[] W(byte[] data) { return data == null ? new byte[0] : Copy(data, 0, data.Length); }
 		public static byte[] EmptyIfNull(byte[] data) { return data ?? new byte[0]; }
 		public static bool mg(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 		/// <summary>The big-endian number in data[offset, offset+count).</summary>
@@ -79,9 +78,8 @@ namespace CloudStorage {
 		public static string r() { return "----------" + Guid.NewGuid().ToString("N"); }
 		public static string J(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static byte[] GetBytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static string VY(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
-		public static string Vb(byte[] data) { return VY(data); }
-		public static string GetString(byte[] data) { return VY(data); }
+		public static string GetString(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
+		public static string Vb(byte[] data) { return GetString(data); }
 		public static string GetString(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
 		public static string GetString(byte[] data, int offset, int count) { return data == null ? "" : Encoding.UTF8.GetString(data, offset, count); }
 		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
@@ -143,7 +141,7 @@ namespace CloudStorage {
 		// ---- codec formats by number ----
 		/// <summary>Encodes data[offset, offset+count) in the codec format; urlSafe/line breaks as the format gives.</summary>
 		public static byte[] v(int format, byte[] data, int offset, int count, bool lineBreaks) {
-			byte[] part = U(data, offset, count);
+			byte[] part = Copy(data, offset, count);
 			switch (format) {
 			case 1: return g(part, lineBreaks);
 			case 3: return Encoding.ASCII.GetBytes(TextFormat.UrlEncode(TextFormat.Raw(part, 0, part.Length)));

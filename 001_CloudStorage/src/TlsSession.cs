@@ -159,7 +159,7 @@ namespace CloudStorage {
 				if (buffered.Length < 4) return;
 				int length = buffered[1] << 16 | buffered[2] << 8 | buffered[3];
 				if (buffered.Length < 4 + length) return;
-				byte[] message = StringUtil2.U(buffered, 0, 4 + length);
+				byte[] message = StringUtil2.Copy(buffered, 0, 4 + length);
 				incoming = new MemoryStream();
 				incoming.Write(buffered, 4 + length, buffered.Length - 4 - length);
 				await HandleMessageAsync(buffered[0], message);
@@ -167,7 +167,7 @@ namespace CloudStorage {
 		}
 
 		private async Task HandleMessageAsync(int type, byte[] message) {
-			PacketBuffer2 body = new PacketBuffer2(StringUtil2.U(message, 4, message.Length - 4));
+			PacketBuffer2 body = new PacketBuffer2(StringUtil2.Copy(message, 4, message.Length - 4));
 			switch (type) {
 				case 2:
 					ReadServerHello(body);
@@ -216,7 +216,7 @@ namespace CloudStorage {
 			while (body.GetPosition() < end) {
 				int extType = body.ReadUInt16();
 				byte[] value = body.ReadBytes(body.ReadUInt16());
-				if (extType == 51 && value.Length >= 4) serverShare = StringUtil2.U(value, 4, value.Length - 4);
+				if (extType == 51 && value.Length >= 4) serverShare = StringUtil2.Copy(value, 4, value.Length - 4);
 			}
 			if (serverShare == null) throw new ApiException(1999, "The ServerHello has no key share.");
 			byte[] shared = X25519.Multiply(privateKey, serverShare);

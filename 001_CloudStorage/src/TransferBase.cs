@@ -451,7 +451,7 @@ namespace CloudStorage {
         }
       }
       if (hexOutput) {
-        output.Set(StringUtil2.VY(StringUtil2.g(hash, false)));
+        output.Set(StringUtil2.GetString(StringUtil2.g(hash, false)));
       }
       else {
         output.Clear();
@@ -1267,7 +1267,7 @@ namespace CloudStorage {
 
     private void WriteRawResponse(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.VY(tb()));
+      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(tb()));
     }
 
     protected internal string GetHeaderValue(string name) {
@@ -1373,7 +1373,7 @@ namespace CloudStorage {
     protected internal int FindHeaderIndex(ObjectList2 headers, string name) {
       for (int i = 0; i < headers.Count; i++) {
         QueryParam header = (QueryParam)headers[i];
-        if (p(name, header.GetName()) == 0) {
+        if (CompareNamesExact(name, header.GetName()) == 0) {
           return i;
         }
       }

@@ -637,10 +637,10 @@ namespace CloudStorage
 			}
 
 			if (await TrySelectAsync(jsonPath, "/type")) {
-				if (p("DIRECTORY", GetResponseText()) == 0) {
+				if (CompareNamesExact("DIRECTORY", GetResponseText()) == 0) {
 					status.eX(1);
 				}
-				else if (p("SYMLINK", GetResponseText()) == 0) {
+				else if (CompareNamesExact("SYMLINK", GetResponseText()) == 0) {
 					status.eX(2);
 				}
 				else {

@@ -786,7 +786,7 @@ namespace CloudStorage {
       currentXPath = "";
       cachedXPath = "";
       cachedXPathNode = null;
-      D(null);
+      SetPendingError(null);
     }
     /// <summary>
     /// Ends the input. Any text after the last tag is flushed with trailing whitespace split off.

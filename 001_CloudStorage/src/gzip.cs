@@ -150,7 +150,7 @@ namespace CloudStorage
                 /*
                 GZIP header stripped, setup properly:
                 */
-                data = StringUtil2.U(header, pos, header.Length - pos);
+                data = StringUtil2.Copy(header, pos, header.Length - pos);
                 count = data.Length;
                 offset = 0;
                 gzipHeader = null;
@@ -358,7 +358,7 @@ namespace CloudStorage
         {
             lock (syncRoot)
             {
-                chunks.Add(StringUtil2.U(buffer, offset, count));
+                chunks.Add(StringUtil2.Copy(buffer, offset, count));
                 queued = queued + count;
             }
             if (!started)
@@ -430,7 +430,7 @@ namespace CloudStorage
         {
             lock (syncRoot)
             {
-                chunks.Add(StringUtil2.U(buffer, offset, count));
+                chunks.Add(StringUtil2.Copy(buffer, offset, count));
                 buffered = buffered + count;
                 while (buffered > 8388608) { CollectionUtil.n(syncRoot, 20); }
             }
@@ -466,7 +466,7 @@ namespace CloudStorage
                             MonotonicClock.BlockCopy(chunk, 0, buffer, offset, remaining);
                             total += remaining;
                             offset += remaining;
-                            chunks.v(StringUtil2.U(chunk, remaining, chunk.Length - remaining), 0);
+                            chunks.v(StringUtil2.Copy(chunk, remaining, chunk.Length - remaining), 0);
                         }
                     }
                     else

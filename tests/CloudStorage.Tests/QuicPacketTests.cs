@@ -72,8 +72,8 @@ namespace CloudStorage.Tests {
       byte[] copy = (byte[])sent.Clone();
       int pnLength = keys.UnprotectHeader(copy, 0, 18);
       Assert.Equal(4, pnLength);
-      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.U(copy, 0, 22)));
-      byte[] plain = keys.Open(2L, StringUtil2.U(copy, 0, 22), StringUtil2.U(copy, 22, copy.Length - 22));
+      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.Copy(copy, 0, 22)));
+      byte[] plain = keys.Open(2L, StringUtil2.Copy(copy, 0, 22), StringUtil2.Copy(copy, 22, copy.Length - 22));
       ObjectList2 frames = Frame2.ParseFrames(plain);
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
       Assert.Equal(2, frames.Count);

@@ -33,7 +33,7 @@ namespace nsoftware.async.CloudStorage {
           // -1, offered to the Error event, and then passed to obj.D.
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the MetadataList event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -59,7 +59,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the PrefixList event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -88,7 +88,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the Progress event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -122,7 +122,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the SSLServerAuthentication event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
         // The handler's decision is copied back into the caller's one-element array, so accept[0]
         // is both input and output. It is written even when the handler threw, carrying whatever
@@ -153,7 +153,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the SSLStatus event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -179,7 +179,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the StartTransfer event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -210,7 +210,7 @@ namespace nsoftware.async.CloudStorage {
         }        catch(Exception ex) {
           global::CloudStorage.ApiException err = new global::CloudStorage.ApiException(ex, -1,"An unhandled error occurred in the Transfer event handler: " + ex.Message);
           ReportEventError(err);
-          obj.D(err);
+          obj.SetPendingError(err);
         }
       }
     }
@@ -346,7 +346,7 @@ namespace nsoftware.async.CloudStorage {
     /// Stores length bytes starting at offset of value. The range must fit inside value for
     /// StringUtil2.U to succeed.
     /// </summary>
-    public void SetBlobData(byte[] value, int offset, int length) { try { obj.e(global::CloudStorage.StringUtil2.U(value, offset, length)); } catch(global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
+    public void SetBlobData(byte[] value, int offset, int length) { try { obj.e(global::CloudStorage.StringUtil2.Copy(value, offset, length)); } catch(global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
 
     // BlobDelimiter Property.
     [Description("The delimiter string to use when listing blobs.")]

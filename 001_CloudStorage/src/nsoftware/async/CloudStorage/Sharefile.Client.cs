@@ -56,7 +56,7 @@ namespace nsoftware.@async.CloudStorage {
 			} catch (Exception ex) {
 				ApiException err = new ApiException(ex, -1, "An unhandled error occurred in the " + name + " event handler: " + ex.Message);
 				ReportEventError(err);
-				obj.D(err);
+				obj.SetPendingError(err);
 			}
 		}
 

@@ -52,7 +52,7 @@ namespace nsoftware.@async.CloudStorage {
 					// Reporting comes before handing the error to the underlying object, so error
 					// subscribers see it before the running operation reacts.
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 			}
 		}
@@ -94,7 +94,7 @@ namespace nsoftware.@async.CloudStorage {
 				catch (Exception err) {
 					ApiException err2 = new ApiException(err, -1, "An unhandled error occurred in the SSLServerAuthentication event handler: " + err.Message);
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 				// The handler's choice goes back through the one-element array, which is how the
 				// caller learns whether the certificate was accepted. If a handler throws, the
@@ -133,7 +133,7 @@ namespace nsoftware.@async.CloudStorage {
 				catch (Exception err) {
 					ApiException err2 = new ApiException(err, -1, "An unhandled error occurred in the SSLStatus event handler: " + err.Message);
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 			}
 		}
@@ -167,7 +167,7 @@ namespace nsoftware.@async.CloudStorage {
 				catch (Exception err) {
 					ApiException err2 = new ApiException(err, -1, "An unhandled error occurred in the StartTransfer event handler: " + err.Message);
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 			}
 		}
@@ -204,7 +204,7 @@ namespace nsoftware.@async.CloudStorage {
 				catch (Exception err) {
 					ApiException err2 = new ApiException(err, -1, "An unhandled error occurred in the Transfer event handler: " + err.Message);
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 			}
 		}
@@ -243,7 +243,7 @@ namespace nsoftware.@async.CloudStorage {
 				catch (Exception err) {
 					ApiException err2 = new ApiException(err, -1, "An unhandled error occurred in the UserList event handler: " + err.Message);
 					ReportEventError(err2);
-					obj.D(err2);
+					obj.SetPendingError(err2);
 				}
 			}
 		}
@@ -553,7 +553,7 @@ namespace nsoftware.@async.CloudStorage {
 			try {
 				// Only the range from offset of the given length is stored. Bounds checking is
 				// left to the helper.
-				obj.I(StringUtil2.U(value, offset, length));
+				obj.I(StringUtil2.Copy(value, offset, length));
 			}
 			catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 		}
