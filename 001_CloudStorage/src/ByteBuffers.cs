@@ -49,13 +49,11 @@ namespace CloudStorage {
 		public byte[] GetBuffer() { return data; }
 		public int GetLength() { return count; }
 		public int Size() { return count; }
-		/// <summary>The bytes from offset on.</summary>
 		public void Append(string text) { Append(Encoding.UTF8.GetBytes(text ?? "")); }
 		public void SetText(string text) { count = 0; Append(text); }
 		public void Load(byte[] bytes) { SetBytes(bytes, bytes == null ? 0 : bytes.Length); }
 		public void Append(byte[] bytes, int length) { Append(bytes, 0, length); }
-		public void T(byte b) { AppendByte(b); }
-		/// <summary>Makes the buffer length bytes long (zeroed), to be filled in place through T().</summary>
+		/// <summary>Makes the buffer length bytes long (zeroed), to be filled in place through GetBuffer().</summary>
 		public void SetZeroed(int length) { count = 0; Ensure(length); Array.Clear(data, 0, length); count = length; }
 		public void Reset() { count = 0; }
 	}

@@ -763,18 +763,18 @@ namespace CloudStorage
             int max = (1 << prefixBits) - 1;
             if (value < max)
             {
-                buffer.T((byte)(value & 255));
+                buffer.AppendByte((byte)(value & 255));
             }
             else
             {
-                buffer.T((byte)(max & 255));
+                buffer.AppendByte((byte)(max & 255));
                 value -= max;
                 while (value >= 128)
                 {
-                    buffer.T((byte)(value % 128 + 128 & 255));
+                    buffer.AppendByte((byte)(value % 128 + 128 & 255));
                     value = value / 128;
                 }
-                buffer.T((byte)(value & 255));
+                buffer.AppendByte((byte)(value & 255));
             }
             return buffer.GetBytes();
         }
