@@ -31,7 +31,7 @@ namespace CloudStorage {
             if (state < 1) {
               hasContainerName = TakeResult();
               if (hasContainerName) {
-                container.SetBody(Owner.I());
+                container.SetBody(Owner.GetNodeText());
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/HasImmutabilityPolicy"), 1)) return;
             }
@@ -54,7 +54,7 @@ namespace CloudStorage {
               if (hasLeaseInfo) {
                 // Locked only when the lease status compares equal to "locked"; any other text, or
                 // a missing element, leaves the flag unset.
-                container.SetLocked(((CharsetHolder)Owner).CompareNames("locked", Owner.I()) == 0);
+                container.SetLocked(Owner.CompareNames("locked", Owner.GetNodeText()) == 0);
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseDuration"), 4)) return;
             }
@@ -63,14 +63,14 @@ namespace CloudStorage {
               if (this.hasInfiniteLease) {
                 // Dirty is set from the lease duration being "infinite"; the comparison result of
                 // 0 means the strings match.
-                container.SetDirty(((CharsetHolder)Owner).CompareNames("infinite", Owner.I()) == 0);
+                container.SetDirty(Owner.CompareNames("infinite", Owner.GetNodeText()) == 0);
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/LeaseState"), 5)) return;
             }
             if (state < 6) {
               this.hasDeleted = TakeResult();
               if (this.hasDeleted) {
-                container.SetPriority(Owner.pr(Owner.I()));
+                container.SetPriority(Owner.pr(Owner.GetNodeText()));
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/Last-Modified"), 6)) return;
             }
@@ -79,21 +79,21 @@ namespace CloudStorage {
               if (this.hasAccessTier) {
                 // The date pattern is the RFC 1123 form used by HTTP headers, for example "Tue, 05
                 // Mar 2019 10:15:00 GMT".
-                container.SetDetail(Owner.Y(Owner.I(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", Owner.cml));
+                container.SetDetail(Owner.Y(Owner.GetNodeText(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", Owner.cml));
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Name"), 7)) return;
             }
             if (state < 8) {
               hasBlobType = TakeResult();
               if (hasBlobType) {
-                container.SetSummary(Owner.I());
+                container.SetSummary(Owner.GetNodeText());
               }
               if (Suspend(Owner.n(this.buffer.GetText(), "/Properties/PublicAccess"), 8)) return;
             }
             if (state < 9) {
               hasCopyInfo = TakeResult();
               if (hasCopyInfo) {
-                container.SetWeight(Owner.pt(Owner.I()));
+                container.SetWeight(Owner.pt(Owner.GetNodeText()));
               }
               // The container is stored and announced before its metadata is read, so metadata
               // events always follow the container event for the same name.
@@ -118,7 +118,7 @@ namespace CloudStorage {
                 Owner.H(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
                 if (((CharsetHolder)Owner).CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
-                  Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.I());
+                  Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.GetNodeText());
                 }
               }
             }

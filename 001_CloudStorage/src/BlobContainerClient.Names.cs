@@ -183,37 +183,37 @@ namespace CloudStorage {
         H("/EnumerationResults/Blobs", index);
         if (CompareNames("BlobPrefix", base.q()) == 0) {
           if (await n(item, "/Name")) {
-            cmn.Add(I());
-            FirePrefixList(I());
+            cmn.Add(GetNodeText());
+            FirePrefixList(GetNodeText());
           }
           continue;
         }
         RequestContext blob = new RequestContext();
         blob.SetEndpoint(blobPath.GetText());
-        if (await n(item, "/Name")) blob.SetTag(I());
-        if (await n(item, "/Snapshot")) blob.SetPrefix(I());
+        if (await n(item, "/Name")) blob.SetTag(GetNodeText());
+        if (await n(item, "/Snapshot")) blob.SetPrefix(GetNodeText());
         bool deleted = await n(item, "/Deleted") && v();
         string properties = item + "/Properties";
-        if (await n(properties, "/AccessTier")) blob.SetTitle(I());
-        if (await n(properties, "/AccessTierChangeTime")) blob.SetDescription(I());
+        if (await n(properties, "/AccessTier")) blob.SetTitle(GetNodeText());
+        if (await n(properties, "/AccessTierChangeTime")) blob.SetDescription(GetNodeText());
         if (await n(properties, "/AccessTierInferred")) blob.SetActive(v());
-        if (await n(properties, "/ArchiveStatus")) blob.SetAuthor(I());
-        if (await n(properties, "/Cache-Control")) blob.SetCategory(I());
-        if (await n(properties, "/Content-Disposition")) blob.SetVersion(I());
-        if (await n(properties, "/Content-Encoding")) blob.SetSource(I());
-        if (await n(properties, "/Content-Language")) blob.SetLocale(I());
+        if (await n(properties, "/ArchiveStatus")) blob.SetAuthor(GetNodeText());
+        if (await n(properties, "/Cache-Control")) blob.SetCategory(GetNodeText());
+        if (await n(properties, "/Content-Disposition")) blob.SetVersion(GetNodeText());
+        if (await n(properties, "/Content-Encoding")) blob.SetSource(GetNodeText());
+        if (await n(properties, "/Content-Language")) blob.SetLocale(GetNodeText());
         if (await n(properties, "/Content-Length")) blob.SetTimestamp(g());
-        if (await n(properties, "/Content-MD5")) blob.SetToken(I());
-        if (await n(properties, "/Content-Type")) blob.SetCulture(I());
-        if (await n(properties, "/Creation-Time")) blob.SetSubject(I());
-        if (await n(properties, "/Etag")) blob.SetNote(I());
-        if (await n(properties, "/LeaseStatus")) blob.SetReady(CompareNames("locked", I()) == 0);
-        if (await n(properties, "/LeaseDuration")) blob.SetClosed(CompareNames("infinite", I()) == 0);
-        if (await n(properties, "/LeaseState")) blob.SetRetries(ParseLeaseState(I()));
-        if (await n(properties, "/Last-Modified")) blob.SetAlias(ResolveRelativeUri(I(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
-        if (await n(properties, "/BlobType")) blob.SetLevel(ParseBlobType(I()));
+        if (await n(properties, "/Content-MD5")) blob.SetToken(GetNodeText());
+        if (await n(properties, "/Content-Type")) blob.SetCulture(GetNodeText());
+        if (await n(properties, "/Creation-Time")) blob.SetSubject(GetNodeText());
+        if (await n(properties, "/Etag")) blob.SetNote(GetNodeText());
+        if (await n(properties, "/LeaseStatus")) blob.SetReady(CompareNames("locked", GetNodeText()) == 0);
+        if (await n(properties, "/LeaseDuration")) blob.SetClosed(CompareNames("infinite", GetNodeText()) == 0);
+        if (await n(properties, "/LeaseState")) blob.SetRetries(ParseLeaseState(GetNodeText()));
+        if (await n(properties, "/Last-Modified")) blob.SetAlias(ResolveRelativeUri(GetNodeText(), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+        if (await n(properties, "/BlobType")) blob.SetLevel(ParseBlobType(GetNodeText()));
         if (await n(properties, "/x-ms-blob-sequence-number")) blob.SetOffset(g());
-        if (await n(properties, "/DeletedTime")) blob.SetSuffix(I());
+        if (await n(properties, "/DeletedTime")) blob.SetSuffix(GetNodeText());
         if (await n(properties, "/RemainingRetentionDays")) blob.SetIndex((int)g());
         m.Add(blob);
         FireBlobList(blob.GetTag(), blob.GetPrefix(), blob.GetLevel(), blob.GetCulture(), blob.GetTimestamp(), blob.GetAlias(), blob.GetNote(), blob.C(), blob.GetSuffix(), deleted, blob.IsActive(), blob.GetIndex());
@@ -221,7 +221,7 @@ namespace CloudStorage {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
             H(item + "/Metadata", entry);
-            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), I());
+            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
           }
         }
       }
@@ -238,7 +238,7 @@ namespace CloudStorage {
         for (int index = 1; index <= count; index++) {
           string id = "";
           int size = 0;
-          if (await SelectNodeAsync(lists[type], index, "/Name")) id = I();
+          if (await SelectNodeAsync(lists[type], index, "/Name")) id = GetNodeText();
           if (await SelectNodeAsync(lists[type], index, "/Size")) size = (int)g();
           if (cmc) {
             try {
@@ -376,14 +376,14 @@ namespace CloudStorage {
             if (state < 1) {
               if (state == 0) TakeResult();
               Owner.U("/Error/Code");
-              innerContext.Format("Server Error [%s]", new object[] { Owner.I() });
+              innerContext.Format("Server Error [%s]", new object[] { Owner.GetNodeText() });
               if (Suspend(Owner.T("/Error/Message"), 1)) return;
             }
             if (state < 2) {
               hasCode = TakeBoolResult();
               if (hasCode) {
                 innerContext.Append(": ");
-                innerContext.Append(Owner.I());
+                innerContext.Append(Owner.GetNodeText());
               }
               if (Suspend(Owner.T("/Error/Reason"), 2)) return;
             }
@@ -391,7 +391,7 @@ namespace CloudStorage {
               hasReason = TakeBoolResult();
               if (hasReason) {
                 innerContext.Append(" (Reason: ");
-                innerContext.Append(Owner.I());
+                innerContext.Append(Owner.GetNodeText());
                 innerContext.Append(')');
               }
               if (Suspend(Owner.T("/Error/HeaderName"), 3)) return;
@@ -400,7 +400,7 @@ namespace CloudStorage {
               hasHeader = TakeBoolResult();
               if (hasHeader) {
                 innerContext.Append(" (HeaderName: ");
-                innerContext.Append(Owner.I());
+                innerContext.Append(Owner.GetNodeText());
                 innerContext.Append(')');
               }
               if (Suspend(Owner.T("/Error/QueryParameterName"), 4)) return;
@@ -408,7 +408,7 @@ namespace CloudStorage {
             hasQueryName = TakeBoolResult();
             if (hasQueryName) {
               innerContext.Append(" (QueryParameterName: ");
-              innerContext.Append(Owner.I());
+              innerContext.Append(Owner.GetNodeText());
               innerContext.Append(')');
             }
           } catch (Exception ex) {

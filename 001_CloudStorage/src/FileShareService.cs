@@ -763,9 +763,9 @@ namespace CloudStorage {
 		path.Set(directory);
 		path.Append('/');
 		U("/EnumerationResults/Entries", i, "/Name");
-		path.Append(I());
+		path.Append(GetNodeText());
 		FileEntry entry = new FileEntry();
-		entry.I(I());
+		entry.I(GetNodeText());
 		entry.x(path.GetText());
 		entry.S(share);
 		entry.e(type);
@@ -791,11 +791,11 @@ namespace CloudStorage {
 	for (int i = 1; !(i > count); i++) {
 		ShareEntry share = new ShareEntry();
 		U("/EnumerationResults/Shares", i, "/Properties/Etag");
-		share.C(I());
+		share.C(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Properties/Last-Modified");
-		share.l(I());
+		share.l(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Name");
-		share.v(I());
+		share.v(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Properties/Quota");
 		share.I(g());
 		shares.Add(share);
@@ -1105,19 +1105,19 @@ namespace CloudStorage {
 		iev.p(message.GetText());
 		await iev.b();
 		U("/Error/Code");
-		small.Format("Server Error [%s]", I());
+		small.Format("Server Error [%s]", GetNodeText());
 		if (await T("/Error/Message")) {
 			small.Append(": ");
-			small.Append(I());
+			small.Append(GetNodeText());
 		}
 		if (await T("/Error/Reason")) {
 			small.Append(" (Reason: ");
-			small.Append(I());
+			small.Append(GetNodeText());
 			small.Append(')');
 		}
 		if (await T("/Error/HeaderName")) {
 			small.Append(" (HeaderName: ");
-			small.Append(I());
+			small.Append(GetNodeText());
 			small.Append(')');
 		}
 	}

@@ -17,7 +17,7 @@ namespace CloudStorage {
 			}
 			ResponseText = this.awn.Y(this.tb());
 			// The held error is thrown at once only when there is no reply text to parse.
-			if (PendingError != null && OAuthClient.fD(ResponseText)) throw PendingError;
+			if (PendingError != null && string.IsNullOrEmpty(ResponseText)) throw PendingError;
 			this.hdr.Clear();
 			ResponseText = ResponseText.Trim();
 			// The reply is accepted only if it is a JSON object. Any other text raises 811 and
@@ -85,7 +85,7 @@ namespace CloudStorage {
 				// the body.
 				if (PendingError != null) throw PendingError;
 				string ErrorCode = this.fK("error");
-				if (!OAuthClient.fD(ErrorCode)) {
+				if (!string.IsNullOrEmpty(ErrorCode)) {
 					// Only grant mode 4 adds error_description to the message.
 					if (this.grantMode == 4) {
 						string ErrorDescription = this.fK("error_description");
@@ -102,12 +102,12 @@ namespace CloudStorage {
 			if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
 			// The local listener is started only when no redirect URI is set or authorization is
 			// forced. An existing redirect URI is never overwritten.
-			if (OAuthClient.fD(this.redirectUri) | ForceAuthorize) {
+			if (string.IsNullOrEmpty(this.redirectUri) | ForceAuthorize) {
 				if (!this.hdt.M())
 				{
 					await this.fi();
 				}
-				if (OAuthClient.fD(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
 			}
 			// After the first request, the authorization URL is regenerated on each call.
 			if (this.AuthorizationRequest) {
@@ -121,7 +121,7 @@ namespace CloudStorage {
 			string[] AuthUrls = new string[] { this.AuthorizationUrl };
 			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
 			this.AuthorizationUrl = AuthUrls[0];
-			if (!OAuthClient.fD(BrowserLaunchArgs[0])) {
+			if (!string.IsNullOrEmpty(BrowserLaunchArgs[0])) {
 				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 				OAuthClient.v(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
 			}
@@ -159,8 +159,8 @@ namespace CloudStorage {
 		private async System.Threading.Tasks.Task EnsureTokenAsync() {
 			// Authorization runs only when there is neither an access token nor an authorization
 			// code.
-			if (OAuthClient.fD(this.hdm)) {
-				if (OAuthClient.fD(this.hdn)) {
+			if (string.IsNullOrEmpty(this.hdm)) {
+				if (string.IsNullOrEmpty(this.hdn)) {
 					await this.AuthorizeAsync(false, false);
 				}
 				await this.fm(false);
@@ -168,8 +168,8 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task ValidateAuthCodeAsync() {
-			if (OAuthClient.fD(this.hdm)) {
-				if (OAuthClient.fD(this.hdn))
+			if (string.IsNullOrEmpty(this.hdm)) {
+				if (string.IsNullOrEmpty(this.hdn))
 				{
 					// The authorization URL is still produced before failing, so the caller can
 					// read it and supply the code.
@@ -185,7 +185,7 @@ namespace CloudStorage {
 
 		private async System.Threading.Tasks.Task JwtAssertionAsync() {
 			// An existing access token makes building the assertion unnecessary.
-			if (!OAuthClient.fD(this.hdm)) {
+			if (!string.IsNullOrEmpty(this.hdm)) {
 				return;
 			}
 			// For provider 1, empty issuer and subject default to P.
@@ -225,7 +225,7 @@ namespace CloudStorage {
 			this.y += "." + StringUtil2.W(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
-			if (!OAuthClient.fD(this.heq) && StringUtil2.EqualsIgnoreCase(this.heq, "RS256")) {
+			if (!string.IsNullOrEmpty(this.heq) && StringUtil2.EqualsIgnoreCase(this.heq, "RS256")) {
 				this.y += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.y, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {
@@ -236,9 +236,9 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task BrowserLoginAsync() {
-			if (OAuthClient.fD(this.hdm)) {
+			if (string.IsNullOrEmpty(this.hdm)) {
 				if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
-				if (OAuthClient.fD(this.redirectUri)) {
+				if (string.IsNullOrEmpty(this.redirectUri)) {
 					if (!this.hdt.M())
 					{
 						await this.fi();
@@ -254,7 +254,7 @@ namespace CloudStorage {
 				string[] AuthUrls = new string[] { this.AuthorizationUrl };
 				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
 				this.AuthorizationUrl = AuthUrls[0];
-				if (!OAuthClient.fD(BrowserArgs[0])) {
+				if (!string.IsNullOrEmpty(BrowserArgs[0])) {
 					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 					OAuthClient.v(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
 				}

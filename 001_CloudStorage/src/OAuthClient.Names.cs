@@ -262,7 +262,7 @@ namespace CloudStorage {
 		/// <summary>An access token is expected from the flow (admin consent gives none).</summary>
 		private bool pb() { return grantMode != 4; }
 		/// <summary>Neither a client nor an authorization server is set.</summary>
-		private bool fd() { return fD(P) && fD(O); }
+		private bool fd() { return string.IsNullOrEmpty(P) && string.IsNullOrEmpty(O); }
 		private string o() { return O; }
 		private void g(string serverAuthUrl) { O = serverAuthUrl ?? ""; }
 		private string fT(string input) { return StringUtil2.T(input); }
@@ -337,11 +337,9 @@ namespace CloudStorage {
 		}
 
 		// Static helpers.
-		private static bool fD(string value) { return string.IsNullOrEmpty(value); }
-		private static bool U(string a, string b) { return StringUtil2.EqualsIgnoreCase(a, b); }
 		private static int ParseSeconds(string value) { return int.Parse(value.Trim()); }
 		/// <summary>An AuthorizationURL that the caller sets is used as it is (not built again).</summary>
-		private static bool ParseAuthorizationUrl(string url) { return fD(url); }
+		private static bool ParseAuthorizationUrl(string url) { return string.IsNullOrEmpty(url); }
 		/// <summary>The program that opens a URL on this system.</summary>
 		private static string pg() {
 			switch (Environment.OSVersion.Platform) {

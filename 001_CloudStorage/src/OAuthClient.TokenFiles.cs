@@ -316,7 +316,7 @@ namespace CloudStorage {
       // message thrown at the end.
       responseText = awn.Y(tb());
       // When fD accepts the body, the original request error is rethrown without parsing.
-      if (loginError != null && fD(responseText)) {
+      if (loginError != null && string.IsNullOrEmpty(responseText)) {
         throw loginError;
       }
       string errorDescription = "";

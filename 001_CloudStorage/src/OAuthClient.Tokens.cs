@@ -40,8 +40,8 @@ internal partial class OAuthClient: HttpRequestSender {
   private async Task CheckDeviceCodeAsync() {
     string url;
 
-    if (!fD(hdm)) return;
-    if (fD(hdn)) {
+    if (!string.IsNullOrEmpty(hdm)) return;
+    if (string.IsNullOrEmpty(hdn)) {
       url = await fV();
       #pragma warning disable CS0618
       AuthorizationUrl = url;
@@ -134,9 +134,9 @@ internal partial class OAuthClient: HttpRequestSender {
     int index;
     HttpHeader header;
 
-    if (fD(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
+    if (string.IsNullOrEmpty(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
     if (grantMode != 4) {  // Not Admin Consent
-      if (fD(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
+      if (string.IsNullOrEmpty(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
       if (m == 2) {
 
         await pR();
@@ -187,7 +187,7 @@ internal partial class OAuthClient: HttpRequestSender {
   private async Task<string> GetAuthorizationHeaderAsync() {
     string header;
     hef = false;
-    if (fD(L)) {
+    if (string.IsNullOrEmpty(L)) {
       if (m == 1) {
         await ff();
       }
@@ -220,7 +220,7 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       await fm(true);
     }
-    if (pb() && fD(hdm)) throw new ApiException(801, "The server did not return an access token.");
+    if (pb() && string.IsNullOrEmpty(hdm)) throw new ApiException(801, "The server did not return an access token.");
     // Any non-zero token type is rejected; only Bearer is accepted.
     if (hdz != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)

@@ -135,7 +135,7 @@ namespace CloudStorage
 				for (index = 0; index < headers.Count; index++)
 				{
 					HttpHeader header = ((HttpHeader)headers[index]);
-					if (OAuthClient.U((header.GetName()), "code"))
+					if (StringUtil2.EqualsIgnoreCase((header.GetName()), "code"))
 					{
 						this.hdn = header.GetValue();
 						succeeded = true;

@@ -280,12 +280,12 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task ObtainUserCode()
         {
-            if ((OAuthClient.fD(this.P) == true))
+            if ((string.IsNullOrEmpty(this.P) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.O) == true))
+            if ((string.IsNullOrEmpty(this.O) == true))
             {
                 throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
             }
@@ -294,7 +294,7 @@ namespace CloudStorage {
             body = new TextBuffer2();
             body.Append("client_id=");
             body.AppendUrlEncoded(this.P);
-            if ((OAuthClient.fD(this.f) == false))
+            if ((string.IsNullOrEmpty(this.f) == false))
             {
                 body.Append("&scope=");
                 body.AppendUrlEncoded(this.f);
@@ -308,7 +308,7 @@ namespace CloudStorage {
             string interval;
             interval = this.fK("interval");
             // When the reply has no interval, the current PollingInterval is kept.
-            if ((OAuthClient.fD(interval) == false))            //  interval is optional.
+            if ((string.IsNullOrEmpty(interval) == false))            //  interval is optional.
             {
                 this.PollingInterval = OAuthClient.ParseSeconds(interval);
             }
@@ -316,17 +316,17 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task PollDeviceToken()
         {
-            if ((OAuthClient.fD(this.P) == true))
+            if ((string.IsNullOrEmpty(this.P) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.hds) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.hdn) == true))
+            if ((string.IsNullOrEmpty(this.hdn) == true))
             {
                 throw new ApiException(809, "No AuthorizationCode specified. Call GetAuthorizationURL first to populate AuthorizationCode automatically.");
             }
@@ -337,7 +337,7 @@ namespace CloudStorage {
             body.AppendUrlEncoded(this.hdn);
             body.Append("&client_id=");
             body.AppendUrlEncoded(this.P);
-            if ((OAuthClient.fD(this.hdq) == false))
+            if ((string.IsNullOrEmpty(this.hdq) == false))
             {
                 body.Append("&client_secret=");
                 body.AppendUrlEncoded(this.hdq);
@@ -351,7 +351,7 @@ namespace CloudStorage {
             // Polling stops on cancellation (hef), when the remaining time c runs out, once hdm is
             // filled, or on any reply other than authorization_pending. For example, c = 600 with
             // PollingInterval = 5 allows at most 120 requests.
-            while ((!this.hef && this.c > 0 && OAuthClient.fD(this.hdm) && OAuthClient.U(error, "authorization_pending")))
+            while ((!this.hef && this.c > 0 && string.IsNullOrEmpty(this.hdm) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
             {
                 // The wait comes before each request, so even the first poll is delayed by one
                 // interval.
@@ -364,7 +364,7 @@ namespace CloudStorage {
 
             // Any non-empty error fails here. That includes authorization_pending still being the
             // last reply when the time ran out.
-            if ((OAuthClient.fD(error) == false))
+            if ((string.IsNullOrEmpty(error) == false))
             {
                 throw new ApiException(811, String.Concat("Error: ", error));
             }
@@ -377,19 +377,19 @@ namespace CloudStorage {
             // required for every flow.
             if (!(this.m == 4))
             {
-                if ((OAuthClient.fD(this.P) == true))
+                if ((string.IsNullOrEmpty(this.P) == true))
                 {
                     throw new ApiException(803, "The ClientId property must be set before calling this method.");
                 }
 
-                if ((isRefresh == false && OAuthClient.fD(this.hdn) == true))
+                if ((isRefresh == false && string.IsNullOrEmpty(this.hdn) == true))
                 {
                     throw new ApiException(809, "No AuthorizationCode specified.");
                 }
 
             }
 
-            if ((OAuthClient.fD(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.hds) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
@@ -457,7 +457,7 @@ namespace CloudStorage {
                 {
                     body.Append("&client_id=");
                     body.AppendUrlEncoded(this.P);
-                    if ((OAuthClient.fD(this.hdq) == false))
+                    if ((string.IsNullOrEmpty(this.hdq) == false))
                     {
                         body.Append("&client_secret=");
                         body.AppendUrlEncoded(this.hdq);
@@ -479,7 +479,7 @@ namespace CloudStorage {
 
             // When both Office 365 settings are present and fh() is empty, the discovery address
             // is passed to fv before the token request is sent.
-            if ((OAuthClient.fD(this.Office365ServiceCapability) == false && OAuthClient.fD(this.Office365ServiceApiVersion) == false && OAuthClient.fD(this.fh()) == true))
+            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.fh()) == true))
             {
                 this.fv("https://api.office.com/discovery/");
             }
@@ -499,7 +499,7 @@ namespace CloudStorage {
             await this.e(this.hds, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
             // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
-            if ((isRefresh == false && OAuthClient.fD(this.hdm) == false && OAuthClient.fD(this.Office365ServiceCapability) == false && OAuthClient.fD(this.Office365ServiceApiVersion) == false))
+            if ((isRefresh == false && string.IsNullOrEmpty(this.hdm) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
             {
                 await this.fC();
             }
@@ -535,7 +535,7 @@ namespace CloudStorage {
             json = this.awn.Y(this.tb());
             // The held error is thrown straight away only when there is no response text to
             // inspect.
-            if ((pendingError != null && OAuthClient.fD(json) == true))
+            if ((pendingError != null && string.IsNullOrEmpty(json) == true))
             {
                 throw pendingError;
             }
@@ -597,7 +597,7 @@ namespace CloudStorage {
             }
 
             // With no matching service, resourceId stays null and 812 is thrown.
-            if ((OAuthClient.fD(resourceId) == true))
+            if ((string.IsNullOrEmpty(resourceId) == true))
             {
                 throw new ApiException(812, "An Office 365 service matching the specified capability and API version could not be found.");
             }

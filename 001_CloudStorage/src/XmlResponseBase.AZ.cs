@@ -63,8 +63,6 @@ namespace CloudStorage {
 			}
 			return "/" + node.LocalName + path;
 		}
-		/// <summary>The selected element's text.</summary>
-		public string I() { return GetNodeText(); }
 		/// <summary>The selected element's text as a number (0 when empty).</summary>
 		public long g() { return Z(); }
 		/// <summary>The selected element's text as a flag ("true").</summary>
