@@ -23,7 +23,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
           // Each entry of headers2 is also passed to jR before the address is built.
           for (int headerIndex = 0; headerIndex < headers2.Count; headerIndex++) {
               global::CloudStorage.QueryParam header = (global::CloudStorage.QueryParam)headers2[headerIndex];
-              jR(header.x(), header.I());
+              jR(header.GetName(), header.GetValue());
           }
 
           queryStart = buffer.IndexOf('?');
@@ -37,8 +37,8 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               global::CloudStorage.TextBuffer2 name = new global::CloudStorage.TextBuffer2();
               global::CloudStorage.TextBuffer2 value = new global::CloudStorage.TextBuffer2();
 
-              for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                  name.Set(pairs.U(pairIndex));
+              for (int pairIndex = 0; pairIndex < pairs.Count(); pairIndex++) {
+                  name.Set(pairs.Get(pairIndex));
                   int separator = name.IndexOf('=');
                   // A pair without '=' gets an empty value, and a pair whose value follows a
                   // leading '=' (an empty name) is dropped rather than added with no name.
@@ -63,9 +63,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
               // The first parameter opens the query with '?', and every later one is joined with
               // '&'.
               buffer.Append(paramIndex > 0 ? '&' : '?');
-              buffer.AppendUrlEncoded(param.x());
+              buffer.AppendUrlEncoded(param.GetName());
               buffer.Append('=');
-              buffer.AppendUrlEncoded(param.I());
+              buffer.AppendUrlEncoded(param.GetValue());
           }
     }
 
@@ -90,19 +90,19 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         int colon = line.IndexOf(':');
         if (colon >= 0) {
           header = new global::CloudStorage.Header();
-          header.C(line.GetText(), colon);
+          header.SetFromLine(line.GetText(), colon);
 
           line.RemoveStart(colon + 1);
           line.Trim();
 
-          header.e(line.GetText());
+          header.SetValue(line.GetText());
           ico.Add(header);
         }
         else if (header != null) {
           line.Trim();
 
-          header.l(" ");
-          header.l(line.GetText());
+          header.AppendValue(" ");
+          header.AppendValue(line.GetText());
         }
       }
     }
@@ -115,9 +115,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
           for (int headerIndex = 0; headerIndex < ico.Count; headerIndex++) {
               header = (global::CloudStorage.QueryParam)ico[headerIndex];
               // Each entry is written as "name: value" and ended with CRLF.
-              text.Append(header.x());
+              text.Append(header.GetName());
               text.Append(": ");
-              text.Append(header.I());
+              text.Append(header.GetValue());
               text.Append("\r\n");
           }
 
@@ -163,111 +163,111 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     {
       // Each name answers a read when a() is true and returns "" after a write. APIURL and
       // APIVersion have no write branch, so a write to them falls through to base.G.
-      if (request.H("APIURL") && request.a()) {
+      if (request.Matches("APIURL") && request.IsQuery()) {
         return apiUrl.GetText();
       }
 
-      if (request.H("APIVersion") && request.a()) {
+      if (request.Matches("APIVersion") && request.IsQuery()) {
         return "v2";
       }
 
-      if (request.H("ClientModifiedTime")) {
-        if (request.a()) {
+      if (request.Matches("ClientModifiedTime")) {
+        if (request.IsQuery()) {
           return sessionHeaders.GetText();
         }
 
         else {
-          sessionHeaders.Set(request.U());
+          sessionHeaders.Set(request.GetValue());
           return "";
         }
       }
 
-      if (request.H("DownloadAuthToken")) {
-        if (request.a()) {
+      if (request.Matches("DownloadAuthToken")) {
+        if (request.IsQuery()) {
           return cwn.GetText();
         }
-        cwn.Set(request.U());
+        cwn.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("DownloadURL")) {
-        if (request.a()) {
+      if (request.Matches("DownloadURL")) {
+        if (request.IsQuery()) {
           return cwo.GetText();
         }
-        cwo.Set(request.U());
+        cwo.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("FragmentSize")) {
-        if (request.a()) {
+      if (request.Matches("FragmentSize")) {
+        if (request.IsQuery()) {
           return GetFragmentSize().ToString()??"";
         }
-        SetFragmentSize(request.J());
+        SetFragmentSize(request.GetInt());
         return "";
       }
 
-      if (request.H("IfRevision")) {
-        if (request.a()) {
+      if (request.Matches("IfRevision")) {
+        if (request.IsQuery()) {
           return responseBody.GetText();
         }
-        responseBody.Set(request.U());
+        responseBody.Set(request.GetValue());
         return "";
       }
 
-      if (request.H("ListWithMetadata")) {
-        if (request.a()) {
+      if (request.Matches("ListWithMetadata")) {
+        if (request.IsQuery()) {
           // Boolean settings read back as "True" or "False".
           return isFinished == true ? "True" : "False" ;
         }
-        isFinished = request.T();
+        isFinished = request.GetBool();
         return "";
       }
 
-      if (request.H("MaxAppKeyResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxAppKeyResults")) {
+        if (request.IsQuery()) {
           return GetMaxAppKeyResults().ToString()??"";
         }
-        SetMaxAppKeyResults(request.J());
+        SetMaxAppKeyResults(request.GetInt());
         return "";
       }
 
-      if (request.H("MaxPartResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxPartResults")) {
+        if (request.IsQuery()) {
           return GetMaxPartResults().ToString()??"";
         }
-        SetMaxPartResults(request.J());
+        SetMaxPartResults(request.GetInt());
         return "";
       }
 
-      if (request.H("MaxResults")) {
-        if (request.a()) {
+      if (request.Matches("MaxResults")) {
+        if (request.IsQuery()) {
           return GetMaxResults().ToString()??"";
         }
-        SetMaxResults(request.J());
+        SetMaxResults(request.GetInt());
         return "";
       }
 
-      if (request.H("ResumableUploadState")) {
-        if (request.a()) {
+      if (request.Matches("ResumableUploadState")) {
+        if (request.IsQuery()) {
           return GetResumableUploadState();
         }
-        SetResumableUploadState(request.U());
+        SetResumableUploadState(request.GetValue());
         return "";
       }
 
-      if (request.H("SendMetadataOnCopy")) {
-        if (request.a()) {
+      if (request.Matches("SendMetadataOnCopy")) {
+        if (request.IsQuery()) {
           return isDirty == true ? "True" : "False" ;
         }
-        isDirty = request.T();
+        isDirty = request.GetBool();
         return "";
       }
 
-      if (request.H("SimpleUploadLimit")) {
-        if (request.a()) {
+      if (request.Matches("SimpleUploadLimit")) {
+        if (request.IsQuery()) {
           return GetSimpleUploadLimit().ToString()??"";
         }
-        SetSimpleUploadLimit(request.K());
+        SetSimpleUploadLimit(request.GetLong());
         return "";
       }
 
@@ -326,7 +326,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         base.K();
 
         await dud.Lq();
-        await base.i("fileId", fileId);
+        await base.WriteJsonStringAsync("fileId", fileId);
 
         await dud.W("partSha1Array");
         await dud.Lr();

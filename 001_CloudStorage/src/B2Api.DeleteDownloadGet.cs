@@ -47,12 +47,12 @@ namespace CloudStorage
                 W("b2_delete_file_version", request);
                 // Walks the version list from last to first; every listed version of the name is
                 // deleted, one request per version.
-                for(int index = fileVersions.U() - 1; index >= 0; index--)
+                for(int index = fileVersions.Count() - 1; index >= 0; index--)
                 {
                     // The same request buffer is reused across iterations, so both fields are
                     // written again before each send.
                     jR("fileName", FileName);
-                    jR("fileId", fileVersions.U(index));
+                    jR("fileId", fileVersions.Get(index));
                     await T(request.GetText(), 1, "");
                 }
             }
@@ -151,7 +151,7 @@ namespace CloudStorage
             jR("accountId", cwb.e());
             jR("bucketId", BucketId);
             await T(request.GetText(), 1, "");
-            base.v("/json/buckets");
+            base.SelectPath("/json/buckets");
             // The listing is filtered by bucket id, so an empty result means the bucket does not
             // exist.
             if(base.C() == 0) throw new ApiException(600, "Server Error [not_found]: Bucket not found.");
@@ -193,8 +193,8 @@ namespace CloudStorage
             jI("validDurationInSeconds", ValidityDuration);
             await T(request.GetText(), 1, "");
             // Returns the token read from this response field.
-            base.v("/json/authorizationToken");
-            return I();
+            base.SelectPath("/json/authorizationToken");
+            return GetResponseText();
         }
 
         /// <summary>
@@ -210,8 +210,8 @@ namespace CloudStorage
             jR("bucketId", BucketId);
             jR("fileName", FileName);
             await T(request.GetText(), 1, "");
-            base.v("/json/fileId");
-            return I();
+            base.SelectPath("/json/fileId");
+            return GetResponseText();
         }
 
     }

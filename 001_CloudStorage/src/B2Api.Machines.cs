@@ -1288,12 +1288,12 @@ namespace CloudStorage {
 					string path = "/json/files";
 					int count = 0;
 					if (c.ResponseJson.cU(path)) {
-						c.v(path);
+						c.SelectPath(path);
 						count = c.C();
 					}
 					for (int index = 1; index <= count; index++) {
 						string item = path + "/[" + index + "]";
-						if (c.Text(item + "/fileName") == BucketId) FileIds.b(c.Text(item + "/fileId"));
+						if (c.Text(item + "/fileName") == BucketId) FileIds.Add(c.Text(item + "/fileId"));
 					}
 					more = c.Text("/json/nextFileName") == BucketId && c.Text("/json/nextFileId").Length > 0;
 					if (more) nextId.Set(c.Text("/json/nextFileId"));
@@ -1480,7 +1480,7 @@ namespace CloudStorage {
 				B2Api c = Client;
 				string path = "/json/buckets";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					BucketEntry bucket = new BucketEntry(c.Text(item + "/bucketId"), c.Text(item + "/bucketName"), c.Text(item + "/bucketType"), c.Number(item + "/revision"));
@@ -1531,7 +1531,7 @@ namespace CloudStorage {
 				B2Api c = Client;
 				string path = "/json/files";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					UploadEvents file = new UploadEvents();
@@ -1632,7 +1632,7 @@ namespace CloudStorage {
 				B2Api c = Owner;
 				string path = "/json/parts";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					PartInfo2 part = new PartInfo2((int)c.Number(item + "/partNumber"), c.Text(item + "/contentSha1"), c.Number(item + "/contentLength"),
@@ -1803,7 +1803,7 @@ namespace CloudStorage {
 				// fileName is the upload URL and contentType its token: the data (the local file, else the buffered data) is
 				// POSTed there with its SHA-1; with preserveTimestamp the answer (the new file) is read.
 				B2Api c = Owner;
-				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.b();
+				byte[] data = c.GetLocalFile().Length > 0 ? System.IO.File.ReadAllBytes(c.GetLocalFile()) : c.bufferedData.GetBytes();
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
 					c.AddRequestHeader("X-Bz-Content-Sha1", RequestSigner.Hex(sha1.ComputeHash(data)));
 				c.SetUploadUrl(contentType);
@@ -1852,13 +1852,13 @@ namespace CloudStorage {
 				B2Api c = Owner;
 				string sha1Hex;
 				using (System.Security.Cryptography.SHA1 sha1 = System.Security.Cryptography.SHA1.Create())
-					sha1Hex = RequestSigner.Hex(sha1.ComputeHash(Options.T(), 0, Options.r()));
+					sha1Hex = RequestSigner.Hex(sha1.ComputeHash(Options.GetBuffer(), 0, Options.GetLength()));
 				for (int attempt = 1; ; attempt++) {
 					try {
 						await c.WriteBytesAsync(Options, sha1Hex);
 						return;
 					} catch (ApiException error) {
-						if (error.U() != 702 || attempt >= 3) throw;
+						if (error.GetCode() != 702 || attempt >= 3) throw;
 					}
 					await c.BuildRequestAsync(c.resumableUploadId.GetText(), true, c.resumableUploadHash, c.resumableFileName);
 				}

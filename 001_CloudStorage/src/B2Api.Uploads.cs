@@ -18,13 +18,13 @@ namespace CloudStorage
             await UploadPartAsync(
                 resumableUploadHash.GetText(),
                 2,
-                Options.b(),
-                Options.r(),
+                Options.GetBytes(),
+                Options.GetLength(),
                 true
             );
             // Reached only when the upload did not throw, so a failed part keeps its start offset
             // and part number and is sent again under the same number.
-            StartByte = StartByte + Options.r();
+            StartByte = StartByte + Options.GetLength();
             resumablePartNumber = resumablePartNumber + 1;
         }
 
@@ -69,20 +69,20 @@ namespace CloudStorage
             r();
             try
             {
-                due.p(response.GetText());
-                await due.LP();
-                due.C("/json/code");
+                JsonDocument.Load(response.GetText());
+                await JsonDocument.ParseAsync();
+                JsonDocument.SelectPath("/json/code");
                 log.Format("Server Error [%s]", new object[1]
                 {
-                    I()
+                    GetResponseText()
                 });
-                bool hasMessage = await l("/json/message");
+                bool hasMessage = await TrySelectAsync("/json/message");
                 if (hasMessage)
                 {
                     if (!pJ())
                         log.AppendFormat(": %s", new object[1]
                         {
-                            (object) I()
+                            (object) GetResponseText()
                         });
                 }
             }

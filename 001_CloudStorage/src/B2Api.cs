@@ -107,7 +107,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		uploadAuthToken.Clear();
 		auxiliaryValue.Clear();
 		auxiliaryValue2.Clear();
-		bufferedData.l();
+		bufferedData.Reset();
 		fileName.Clear();
 		partList.Clear();
 		responseBody.Clear();
@@ -165,10 +165,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		uploadAuthToken.Set(value);
 	}
 	public byte[] GetBufferedData() {
-		return bufferedData.b();
+		return bufferedData.GetBytes();
 	}
 	public void SetBufferedData(byte[] value) {
-		bufferedData.I(value);
+		bufferedData.Load(value);
 	}
 	public String GetFileName() {
 		return fileName.GetText();
@@ -281,16 +281,16 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetResumableUploadState(String value) {
 		StringList2 parts = new StringList2();
 		ParseValues(value, "<#[|]#>", parts);
-		if (parts.U() != 2 && !(parts.U() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
-		resumableUploadId.Set(parts.U(0));
-		resumablePartNumber = parts.l(1);
+		if (parts.Count() != 2 && !(parts.Count() == 4)) throw new ApiException(202, "Invalid ResumableUploadState value.");
+		resumableUploadId.Set(parts.Get(0));
+		resumablePartNumber = parts.GetInt(1);
 		// The part number must be positive; zero or a negative number is rejected. This matches
 		// the getter, which treats a non-positive part number as no saved state.
 		if (!(resumablePartNumber > 0)) throw new ApiException(202, "Invalid ResumableUploadState value.");
 		// Only a four-field value touches the hash and file name.
-		if (parts.U() == 4) {
-			resumableUploadHash.Set(parts.U(2));
-			resumableFileName.Set(parts.U(3));
+		if (parts.Count() == 4) {
+			resumableUploadHash.Set(parts.Get(2));
+			resumableFileName.Set(parts.Get(3));
 		}
 	}
 	public long GetSimpleUploadLimit() {
@@ -753,7 +753,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// </summary>
 	private void AddMetadataList(String path, String eventTarget, String eventContext, ObjectList2 entries) {
 		bool shouldFire = base.GetLength(eventTarget) > 0;
-		base.v(path);
+		base.SelectPath(path);
 		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
 		// from 1 to count inclusive, and a count of 0 runs no passes.
 		for (int count = base.C(), index = 1; !(index > count); index++) {
@@ -765,12 +765,12 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 			if (entries != null) {
 				FileInfoEntry2 entry = new FileInfoEntry2();
 				entry.J(this.q());
-				entry.p(this.I());
+				entry.p(this.GetResponseText());
 				entries.Add(entry);
 			}
 			if (shouldFire) {
 				// The event gets the same two values as the collected entry for this index.
-				FireMetadataList(eventTarget,eventContext,this.q(),this.I());
+				FireMetadataList(eventTarget,eventContext,this.q(),this.GetResponseText());
 			}
 		}
 	}

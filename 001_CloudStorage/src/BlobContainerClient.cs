@@ -80,7 +80,7 @@ namespace CloudStorage {
       resultCount = -1;
       includeDeleted = false;
       maxResults = -1;
-      valueList.Y();
+      valueList.Clear();
       DisableResume = true;
       copyOverwrite = false;
       deleteSnapshots = false;
@@ -95,7 +95,7 @@ namespace CloudStorage {
       accountHost.Clear();
       apiVersion.Set("2019-12-12");
       this.blobs.Clear();
-      contentBytes.l();
+      contentBytes.Reset();
       contentType.Clear();
       contentEncoding.Clear();
       blockList.Clear();
@@ -156,10 +156,10 @@ namespace CloudStorage {
       return this.blobs;
     }
     public byte[] GetContentBytes() {
-      return contentBytes.b();
+      return contentBytes.GetBytes();
     }
     public void SetContentBytes(byte[] value) {
-      contentBytes.I(value);
+      contentBytes.Load(value);
     }
     public string GetContentType() {
       return contentType.GetText();
@@ -330,19 +330,19 @@ namespace CloudStorage {
       if (base.GetLength(value) == 0) return;
       StringList2 items = new StringList2();
       SplitValues(value, blockListSeparator.GetText(), items, false, false, true);
-      if (items.U() == 0) throw new ApiException(202, "Malformed block list string.");
+      if (items.Count() == 0) throw new ApiException(202, "Malformed block list string.");
       // The list is cleared only once the split has produced items, but a bad item later in the
       // loop throws after earlier items were already added.
       blockList.Clear();
-      for (int index = 0; index < items.U(); index++) {
-        string item = items.U(index);
+      for (int index = 0; index < items.Count(); index++) {
+        string item = items.Get(index);
         int listType;
         // The prefix is checked before the length, so an item of just "C:" passes here and fails
         // on the block Id check below.
         if (l("C:", item, 2) == 0) listType = 0; else if (l("U:", item, 2) == 0) listType = 1; else if (l("L:", item, 2) == 0) listType = 2; else throw new ApiException(202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
         if (!(base.GetLength(item) > 2)) throw new ApiException(202, "Malformed block string; each item must include a block Id.");
         // With the default separator, "C:abc,L:def" adds two blocks, of types 0 and 2.
-        this.AddBlockToList(StringUtil2.md(item, 2), listType);
+        this.AddBlockToList(StringUtil2.SubstringFrom(item, 2), listType);
       }
     }
     private RequestContext FindMatchingHeader(string name) {
@@ -447,7 +447,7 @@ namespace CloudStorage {
       properties.Reset();
       properties.SetTitle(GetHeaderValue("x-ms-access-tier"));
       properties.SetDescription(GetHeaderValue("x-ms-access-tier-change-time"));
-      properties.SetActive(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
+      properties.SetActive(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
@@ -460,8 +460,8 @@ namespace CloudStorage {
       properties.SetCulture(GetHeaderValue("Content-Type"));
       properties.SetSubject(GetHeaderValue("x-ms-creation-time"));
       properties.SetNote(GetHeaderValue("ETag"));
-      properties.SetReady(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      properties.SetClosed(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      properties.SetReady(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      properties.SetClosed(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       properties.SetRetries(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       // Last-Modified is read in the HTTP date form and only converted when dateFormat is set.
       properties.SetAlias(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
@@ -478,10 +478,10 @@ namespace CloudStorage {
       // Resetting first keeps values from a previously read container out of this one.
       details.Reset();
       details.SetBody(GetHeaderValue("ETag"));
-      details.SetEnabled(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
-      details.SetVisible(((CharsetHolder)this).p("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
-      details.SetLocked(((CharsetHolder)this).p("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      details.SetDirty(((CharsetHolder)this).p("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      details.SetEnabled(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
+      details.SetVisible(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
+      details.SetLocked(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      details.SetDirty(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       details.SetPriority(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       details.SetDetail(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
       details.SetSummary(summary);

@@ -75,7 +75,7 @@ namespace CloudStorage {
 			leaseBreakPeriod = -1;
 			listWithMetadata = false;
 			this.maxResults = -1;
-			this.prefixList.I ();
+			this.prefixList.Clear ();
 			rde = true;
 			sendMetadata = false;
 			sendMetadataOnCopy = false;
@@ -90,7 +90,7 @@ namespace CloudStorage {
 			account.Clear ();
 			apiVersion.Set ("2019-12-12");
 			blobs.Clear ();
-			blobData.q ();
+			blobData.Clear ();
 			delimiter.Clear ();
 			blobMarker.Clear ();
 			blocks.Clear ();
@@ -161,11 +161,11 @@ namespace CloudStorage {
 		}
 
 		public byte[] GetBlobData () {
-			return blobData.v ();
+			return blobData.ToArray ();
 		}
 
 		public void SetBlobData (byte[] value) {
-			blobData.C (value);
+			blobData.Set (value);
 		}
 
 		public string GetDelimiter () {
@@ -337,133 +337,133 @@ namespace CloudStorage {
 		/// OAuth client, and after that to the base class.
 		/// </summary>
 		protected internal override string VX (ConfigLine setting) {
-			if (setting.l ("APIVersion")) {
-				if (setting.p ()) return GetApiVersion ();
-				SetApiVersion (setting.e ());
-			} else if (setting.l ("AppendedBlockCount") && setting.p ()) {
+			if (setting.Is ("APIVersion")) {
+				if (setting.IsGet ()) return GetApiVersion ();
+				SetApiVersion (setting.GetValue ());
+			} else if (setting.Is ("AppendedBlockCount") && setting.IsGet ()) {
 				return appendedBlockCount.ToString () ?? "";
-			} else if (setting.l ("AutoAddBlocks")) {
-				if (setting.p ()) return autoAddBlocks ? "True" : "False";
-				autoAddBlocks = setting.g ();
-			} else if (setting.l ("BlobAccessTier") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("AutoAddBlocks")) {
+				if (setting.IsGet ()) return autoAddBlocks ? "True" : "False";
+				autoAddBlocks = setting.BoolValue ();
+			} else if (setting.Is ("BlobAccessTier") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).r ();
-			} else if (setting.l ("BlobAccessTierChanged") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobAccessTierChanged") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).n ();
-			} else if (setting.l ("BlobAccessTierInferred") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobAccessTierInferred") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).g () ? "True" : "False";
-			} else if (setting.l ("BlobArchiveStatus") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobArchiveStatus") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).U ();
-			} else if (setting.l ("BlobCacheControl")) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobCacheControl")) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.p ()) return item.M ();
-				item.K (setting.e ());
-			} else if (setting.l ("BlobContentLanguage")) {
-				int index = setting.v ();
+				if (setting.IsGet ()) return item.M ();
+				item.K (setting.GetValue ());
+			} else if (setting.Is ("BlobContentLanguage")) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.p ()) return item.Y ();
-				item.D (setting.e ());
-			} else if (setting.l ("BlobRetentionDaysLeft") && setting.p ()) {
-				int index = setting.v ();
+				if (setting.IsGet ()) return item.Y ();
+				item.D (setting.GetValue ());
+			} else if (setting.Is ("BlobRetentionDaysLeft") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).LE ().ToString () ?? "";
-			} else if (setting.l ("BlobSoftDeleteTime") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("BlobSoftDeleteTime") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((BlobItem) blobs [index]).LV ();
-			} else if (setting.l ("BlockListStringSeparator")) {
-				if (setting.p ()) return blockListSeparator.GetText ();
-				blockListSeparator.Set (setting.e ());
-			} else if (setting.l ("CopyId") && setting.p ()) {
+			} else if (setting.Is ("BlockListStringSeparator")) {
+				if (setting.IsGet ()) return blockListSeparator.GetText ();
+				blockListSeparator.Set (setting.GetValue ());
+			} else if (setting.Is ("CopyId") && setting.IsGet ()) {
 				return this.copyId.GetText ();
-			} else if (setting.l ("CopyProgress") && setting.p ()) {
+			} else if (setting.Is ("CopyProgress") && setting.IsGet ()) {
 				return copyProgress.GetText ();
-			} else if (setting.l ("CopyStatus") && setting.p ()) {
+			} else if (setting.Is ("CopyStatus") && setting.IsGet ()) {
 				return this.copyStatus.GetText ();
-			} else if (setting.l ("CopySourceURL")) {
-				if (setting.p ()) return copySourceUrl.GetText ();
-				copySourceUrl.Set (setting.e ());
-			} else if (setting.l ("CopyStatusDesc") && setting.p ()) {
+			} else if (setting.Is ("CopySourceURL")) {
+				if (setting.IsGet ()) return copySourceUrl.GetText ();
+				copySourceUrl.Set (setting.GetValue ());
+			} else if (setting.Is ("CopyStatusDesc") && setting.IsGet ()) {
 				return copyStatusDesc.GetText ();
-			} else if (setting.l ("EncodeBlockIds")) {
-				if (setting.p ()) return this.encodeBlockIds ? "True" : "False";
-				this.encodeBlockIds = setting.g ();
-			} else if (setting.l ("Endpoint")) {
-				if (setting.p ()) return GetEndpoint ();
-				this.SetEndpoint (setting.e ());
-			} else if (setting.l ("IfMatch")) {
-				if (setting.p ()) return ifMatch.GetText ();
-				ifMatch.Set (setting.e ());
-			} else if (setting.l ("IncludeSnapshots")) {
-				if (setting.p ()) return includeSnapshots ? "True" : "False";
-				includeSnapshots = setting.g ();
-			} else if (setting.l ("IncludeSoftDeleted")) {
-				if (setting.p ()) return includeSoftDeleted ? "True" : "False";
-				includeSoftDeleted = setting.g ();
-			} else if (setting.l ("IncludeUncommittedBlobs")) {
-				if (setting.p ()) return includeUncommittedBlobs ? "True" : "False";
-				includeUncommittedBlobs = setting.g ();
-			} else if (setting.l ("LastStringToSign") && setting.p ()) {
+			} else if (setting.Is ("EncodeBlockIds")) {
+				if (setting.IsGet ()) return this.encodeBlockIds ? "True" : "False";
+				this.encodeBlockIds = setting.BoolValue ();
+			} else if (setting.Is ("Endpoint")) {
+				if (setting.IsGet ()) return GetEndpoint ();
+				this.SetEndpoint (setting.GetValue ());
+			} else if (setting.Is ("IfMatch")) {
+				if (setting.IsGet ()) return ifMatch.GetText ();
+				ifMatch.Set (setting.GetValue ());
+			} else if (setting.Is ("IncludeSnapshots")) {
+				if (setting.IsGet ()) return includeSnapshots ? "True" : "False";
+				includeSnapshots = setting.BoolValue ();
+			} else if (setting.Is ("IncludeSoftDeleted")) {
+				if (setting.IsGet ()) return includeSoftDeleted ? "True" : "False";
+				includeSoftDeleted = setting.BoolValue ();
+			} else if (setting.Is ("IncludeUncommittedBlobs")) {
+				if (setting.IsGet ()) return includeUncommittedBlobs ? "True" : "False";
+				includeUncommittedBlobs = setting.BoolValue ();
+			} else if (setting.Is ("LastStringToSign") && setting.IsGet ()) {
 				return signer.n ();
-			} else if (setting.l ("LeaseBreakPeriod") && setting.p ()) {
+			} else if (setting.Is ("LeaseBreakPeriod") && setting.IsGet ()) {
 				return leaseBreakPeriod.ToString () ?? "";
-			} else if (setting.l ("ListWithMetadata")) {
-				if (setting.p ()) return listWithMetadata ? "True" : "False";
-				listWithMetadata = setting.g ();
-			} else if (setting.l ("MaxResults")) {
-				if (setting.p ()) return GetMaxResults ().ToString () ?? "";
-				this.SetMaxResults (setting.W ());
-			} else if (setting.l ("PageRangeCleared") && setting.p ()) {
-				int index = setting.v ();
+			} else if (setting.Is ("ListWithMetadata")) {
+				if (setting.IsGet ()) return listWithMetadata ? "True" : "False";
+				listWithMetadata = setting.BoolValue ();
+			} else if (setting.Is ("MaxResults")) {
+				if (setting.IsGet ()) return GetMaxResults ().ToString () ?? "";
+				this.SetMaxResults (setting.IntValue ());
+			} else if (setting.Is ("PageRangeCleared") && setting.IsGet ()) {
+				int index = setting.getIndex ();
 				if (index < 0 || ! (index < pageRanges.Count)) throw new ServiceException (605, "Invalid index.");
 				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
-			} else if (setting.l ("Prefix") && setting.p ()) {
-				int index = setting.v ();
-				if (index < 0 || ! (index < this.prefixList.x ())) throw new ServiceException (605, "Invalid index.");
-				return this.prefixList.H (index);
-			} else if (setting.l ("PrefixCount") && setting.p ()) {
-				return this.prefixList.x ().ToString () ?? "";
-			} else if (setting.l ("PreviousSnapshot")) {
-				if (setting.p ()) return previousSnapshot.GetText ();
-				previousSnapshot.Set (setting.e ());
-			} else if (setting.l ("SendMetadata")) {
-				if (setting.p ()) return sendMetadata ? "True" : "False";
-				sendMetadata = setting.g ();
-			} else if (setting.l ("SendMetadataOnCopy")) {
-				if (setting.p ()) return sendMetadataOnCopy ? "True" : "False";
-				sendMetadataOnCopy = setting.g ();
-			} else if (setting.l ("SendMetadataOnPutBlockList")) {
-				if (setting.p ()) return sendMetadataOnPutBlockList ? "True" : "False";
-				sendMetadataOnPutBlockList = setting.g ();
-			} else if (setting.l ("SendMetadataOnSnapshot")) {
-				if (setting.p ()) return sendMetadataOnSnapshot ? "True" : "False";
-				sendMetadataOnSnapshot = setting.g ();
-			} else if (setting.l ("SharedAccessSignature")) {
-				if (setting.p ()) return sharedAccessSignature.GetText ();
-				sharedAccessSignature.Set (setting.e ());
-			} else if (setting.l ("SimpleUploadLimit")) {
-				if (setting.p ()) return GetSimpleUploadLimit ().ToString () ?? "";
-				this.SetSimpleUploadLimit (setting.a ());
-			} else if (setting.l ("StorePrefixList")) {
-				if (setting.p ()) return GetStorePrefixList () ? "True" : "False";
-				this.SetStorePrefixList (setting.g ());
-			} else if (setting.l ("DateFormat")) {
-				if (setting.p ()) return dateFormat.GetText ();
-				dateFormat.Set (setting.e ());
+			} else if (setting.Is ("Prefix") && setting.IsGet ()) {
+				int index = setting.getIndex ();
+				if (index < 0 || ! (index < this.prefixList.GetCount ())) throw new ServiceException (605, "Invalid index.");
+				return this.prefixList.Get (index);
+			} else if (setting.Is ("PrefixCount") && setting.IsGet ()) {
+				return this.prefixList.GetCount ().ToString () ?? "";
+			} else if (setting.Is ("PreviousSnapshot")) {
+				if (setting.IsGet ()) return previousSnapshot.GetText ();
+				previousSnapshot.Set (setting.GetValue ());
+			} else if (setting.Is ("SendMetadata")) {
+				if (setting.IsGet ()) return sendMetadata ? "True" : "False";
+				sendMetadata = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnCopy")) {
+				if (setting.IsGet ()) return sendMetadataOnCopy ? "True" : "False";
+				sendMetadataOnCopy = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnPutBlockList")) {
+				if (setting.IsGet ()) return sendMetadataOnPutBlockList ? "True" : "False";
+				sendMetadataOnPutBlockList = setting.BoolValue ();
+			} else if (setting.Is ("SendMetadataOnSnapshot")) {
+				if (setting.IsGet ()) return sendMetadataOnSnapshot ? "True" : "False";
+				sendMetadataOnSnapshot = setting.BoolValue ();
+			} else if (setting.Is ("SharedAccessSignature")) {
+				if (setting.IsGet ()) return sharedAccessSignature.GetText ();
+				sharedAccessSignature.Set (setting.GetValue ());
+			} else if (setting.Is ("SimpleUploadLimit")) {
+				if (setting.IsGet ()) return GetSimpleUploadLimit ().ToString () ?? "";
+				this.SetSimpleUploadLimit (setting.LongValue ());
+			} else if (setting.Is ("StorePrefixList")) {
+				if (setting.IsGet ()) return GetStorePrefixList () ? "True" : "False";
+				this.SetStorePrefixList (setting.BoolValue ());
+			} else if (setting.Is ("DateFormat")) {
+				if (setting.IsGet ()) return dateFormat.GetText ();
+				dateFormat.Set (setting.GetValue ());
 			} else if (oauth != null && oauth.IsUnknownProperty (setting)) {
 				return oauth.ProcessSetting (setting);
-			} else if (setting.l ("LogLevel")) {
-				if (setting.p ()) return base.VX (setting);
+			} else if (setting.Is ("LogLevel")) {
+				if (setting.IsGet ()) return base.VX (setting);
 				oauth.ProcessSetting (setting);
 				return base.VX (setting);
 			} else return base.VX (setting);
@@ -472,19 +472,19 @@ namespace CloudStorage {
 
 		public void AbortCopyBlob (string destBlob, string copyIdValue) {
 			CheckContainer ();
-			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
-			JB (copyIdValue, "CopyId must be specified when calling this method.");
+			this.RequireValue (destBlob, "DestBlob must be specified when calling this method.", true);
+			RequireValue (copyIdValue, "CopyId must be specified when calling this method.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), destBlob, url);
 			Jm ("comp", "copy");
 			Jm ("copyid", copyIdValue);
 			this.q ("x-ms-copy-action", "abort");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public void AddBlockToList (string id, int blockListType) {
-			JB (id, "Id must be specified when calling this method.");
+			RequireValue (id, "Id must be specified when calling this method.");
 			if (blockListType < 0 || blockListType > 2) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			BlockEntry entry = new BlockEntry ();
 			entry.p (id);
@@ -505,7 +505,7 @@ namespace CloudStorage {
 
 		public void AppendBlock (string appendBlob) {
 			CheckContainer ();
-			this.Z (appendBlob, "AppendBlob must be specified when calling this method.", true);
+			this.RequireValue (appendBlob, "AppendBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), appendBlob, url);
 			Jm ("comp", "appendblock");
@@ -525,7 +525,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void ClearPages (string pageBlob, long byteOffset, long pageCount) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (byteOffset < 0 || byteOffset % 512 != 0) throw new ServiceException (202, "ByteOffset must be greater than or equal to 0, and a multiple of 512.");
 			if (pageCount < 1) throw new ServiceException (202, "PageCount must be greater than or equal to 1.");
 			TextBuffer url = new TextBuffer ();
@@ -538,7 +538,7 @@ namespace CloudStorage {
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			JY ("If-Match", ifMatch.GetText ());
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -550,9 +550,9 @@ namespace CloudStorage {
 		public string StartCopyBlob (string srcBlob, string destBlob, string destContainer) {
 			if (copySourceUrl.Length () == 0) {
 				CheckContainer ();
-				this.Z (srcBlob, "SrcBlob must be specified when calling this method.", true);
+				this.RequireValue (srcBlob, "SrcBlob must be specified when calling this method.", true);
 			} else if (container.Length () == 0 && GetLength (destContainer) == 0) throw new ServiceException (202, "The destination container must be specified using the Container property or DestContainer when CopySourceURL is set.");
-			this.Z (destBlob, "DestBlob must be specified when calling this method.", true);
+			this.RequireValue (destBlob, "DestBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 
 			if (copySourceUrl.Length () > 0) {
@@ -593,7 +593,7 @@ namespace CloudStorage {
 				JY ("If-Match", ifMatch.GetText ());
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 			ReadCopyHeaders ();
 			return this.copyStatus.EqualsIgnoreCase ("pending") ? this.copyId.GetText () : "";
 		}
@@ -605,7 +605,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void CreateBlob (string blob, int blobType, long pageBlobSize) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			if (blobType < 0 || blobType > 2) throw new ServiceException (202, "BlobType must be 0, 1, or 2.");
 			if (blobType == 1 && (pageBlobSize < 0 || pageBlobSize % 512 != 0)) throw new ServiceException (202, "When creating a page blob, PageBlobSize must be greater than or equal to 0, and a multiple of 512.");
 			long dataSize = 0L;
@@ -655,14 +655,14 @@ namespace CloudStorage {
 				// request is sent without the data and the content then goes up in blocks. With a
 				// limit of -1, the direct path is always taken.
 				if (dataSize > simpleUploadLimit && ! (simpleUploadLimit == - 1)) {
-					a (url.GetText (), 5, "");
+					SendTextRequest (url.GetText (), 5, "");
 					UploadInBlocks (blob, dataSize);
 				} else {
 					UploadData (url.GetText (), true);
 				}
 
 			} else {
-				a (url.GetText (), 5, "");
+				SendTextRequest (url.GetText (), 5, "");
 			}
 
 		}
@@ -675,12 +675,12 @@ namespace CloudStorage {
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public string CreateSnapshot (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "snapshot");
@@ -690,8 +690,8 @@ namespace CloudStorage {
 				this.AddMetadataHeaders (metadata);
 			}
 
-			a (url.GetText (), 5, "");
-			return eO ("x-ms-snapshot");
+			SendTextRequest (url.GetText (), 5, "");
+			return GetResponseHeader ("x-ms-snapshot");
 		}
 
 		/// <summary>
@@ -701,7 +701,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void DeleteBlob (string blob, int deleteAction) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
@@ -713,7 +713,7 @@ namespace CloudStorage {
 				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
 			}
 
-			a (url.GetText (), 6, "");
+			SendTextRequest (url.GetText (), 6, "");
 		}
 
 		public void DeleteContainer () {
@@ -723,12 +723,12 @@ namespace CloudStorage {
 			Jm ("restype", "container");
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			JY ("If-Match", ifMatch.GetText ());
-			a (url.GetText (), 6, "");
+			SendTextRequest (url.GetText (), 6, "");
 		}
 
 		public void DownloadBlob (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			TextBuffer range = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
@@ -755,7 +755,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void FetchBlobProperties (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			JY ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () == 0) {
 				JY ("x-ms-lease-id", leaseId.GetText ());
@@ -763,7 +763,7 @@ namespace CloudStorage {
 			BlobItem item = new BlobItem ();
 			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
 			ReadCopyHeaders ();
-			appendedBlockCount = o (eO ("x-ms-blob-committed-block-count"));
+			appendedBlockCount = o (GetResponseHeader ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
 			blobs.Add ((object) item);
 			metadata.Clear ();
@@ -784,10 +784,10 @@ namespace CloudStorage {
 			Jm ("restype", "container");
 			Jm ("comp", "acl");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			signedIdentifiers.Clear ();
 			ParseSignedIdentifiers ();
-			return this.ParsePublicAccess (eO ("x-ms-blob-public-access"));
+			return this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access"));
 		}
 
 		public void FetchContainerProperties () {
@@ -796,7 +796,7 @@ namespace CloudStorage {
 			this.BuildUrl (container.GetText (), "", url);
 			Jm ("restype", "container");
 			JY ("x-ms-lease-id", leaseId.GetText ());
-			a (url.GetText (), 3, "");
+			SendTextRequest (url.GetText (), 3, "");
 			ContainerItem item = new ContainerItem ();
 			ReadContainerHeaders (container.GetText (), item);
 			containers.Clear ();
@@ -819,12 +819,12 @@ namespace CloudStorage {
 		/// </summary>
 		public string CreateSharedAccessSignature (string blob, string permissions, string startTime, string expiryTime) {
 			CheckContainer ();
-			JB (account.GetText (), "The Account property must be set before calling this method.");
-			JB (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
+			RequireValue (account.GetText (), "The Account property must be set before calling this method.");
+			RequireValue (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
 			int identifierIndex = Jg (this.queryParameters, "si");
-			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).n ()) == 0) {
-				JB (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
-				JB (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).GetValue ()) == 0) {
+				RequireValue (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
+				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
 
 			rdf.Clear ();
@@ -910,11 +910,11 @@ namespace CloudStorage {
 				this.S ("x-ms-lease-break-period", duration);
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 			// After the call, LeaseId tracks the lease. Acquire and renew take the Id from the
 			// response, change takes newLeaseId, release clears it, and break leaves it unchanged.
 			if (! (leaseAction > 1)) {
-				leaseId.Set (eO ("x-ms-lease-id"));
+				leaseId.Set (GetResponseHeader ("x-ms-lease-id"));
 			} else if (leaseAction == 2) {
 				leaseId.Set (newLeaseId);
 			} else if (leaseAction == 3) {
@@ -923,7 +923,7 @@ namespace CloudStorage {
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
 			// action.
-			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (eO ("x-ms-lease-time")) : - 1;
+			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (GetResponseHeader ("x-ms-lease-time")) : - 1;
 		}
 
 		/// <summary>
@@ -943,27 +943,27 @@ namespace CloudStorage {
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
-				include.q ("deleted");
+				include.Add ("deleted");
 			}
 			if (listWithMetadata) {
-				include.q ("metadata");
+				include.Add ("metadata");
 			}
 			if (includeSnapshots) {
-				include.q ("snapshots");
+				include.Add ("snapshots");
 			}
 			if (includeUncommittedBlobs) {
-				include.q ("uncommittedblobs");
+				include.Add ("uncommittedblobs");
 			}
 
 			this.T (include, ",", rdf);
 			JV ("include", rdf.GetText ());
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			if (! base.m || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
 			// The prefix list gathers across pages only when StorePrefixList is set and a marker
 			// is present. Otherwise it restarts on every call.
-			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.I ();
+			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.Clear ();
 			ParseBlobList ();
 			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
 				blobMarker.Clear ();
@@ -975,7 +975,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void PutBlockList (string blockBlob, int blockListType) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blockBlob, url);
@@ -988,7 +988,7 @@ namespace CloudStorage {
 				Jm ("blocklisttype", rdf.GetText ());
 			}
 
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			ParseBlockList ();
 		}
 
@@ -1000,7 +1000,7 @@ namespace CloudStorage {
 			JV ("prefix", prefix.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			e (listWithMetadata, "include", "metadata");
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
 			if (! base.m || containerMarker.Length () == 0) {
 				containers.Clear ();
@@ -1015,7 +1015,7 @@ namespace CloudStorage {
 
 		public void ListPageRanges (string pageBlob) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
 			Jm ("comp", "pagelist");
@@ -1029,14 +1029,14 @@ namespace CloudStorage {
 				JY ("x-ms-range", rdf.GetText ());
 			}
 
-			a (url.GetText (), 1, "");
+			SendTextRequest (url.GetText (), 1, "");
 			ParsePageList ();
 		}
 
 		public string BuildBlockUrl (string blockBlob, string blockId) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
-			JB (blockId, "BlockId must be specified when calling this method.");
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			RequireValue (blockId, "BlockId must be specified when calling this method.");
 			PutBlock (blockBlob, blockId, rdf, null);
 			return rdf.GetText ();
 		}
@@ -1049,7 +1049,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void CommitBlockList (string blockBlob, string blockListString) {
 			CheckContainer ();
-			this.Z (blockBlob, "BlockBlob must be specified when calling this method.", true);
+			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			try {
 				// Starts multi-request mode when the caller is not already in it. The finally
 				// block always clears N, even if UploadInBlocks set it first, because
@@ -1131,7 +1131,7 @@ namespace CloudStorage {
 
 				rdo.K ();
 				rdo.o ();
-				a (url.GetText (), 5, rdo.C ());
+				SendTextRequest (url.GetText (), 5, rdo.C ());
 			} finally {
 				base.N = false;
 				ResetRequest ();
@@ -1140,7 +1140,7 @@ namespace CloudStorage {
 
 		public void WritePages (string pageBlob, long writeOffset) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (writeOffset < 0 || writeOffset % 512 != 0) throw new ServiceException (202, "WriteOffset must be greater than or equal to 0, and a multiple of 512.");
 			this.my ();
 			long dataSize = eI (blobData);
@@ -1216,16 +1216,16 @@ namespace CloudStorage {
 
 			rdo.K ();
 			rdo.o ();
-			a (url.GetText (), 5, rdo.C ());
+			SendTextRequest (url.GetText (), 5, rdo.C ());
 		}
 
 		public void UndeleteBlob (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			Jm ("comp", "undelete");
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1234,7 +1234,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void SetBlobProperties (string blob) {
 			CheckContainer ();
-			this.Z (blob, "Blob must be specified when calling this method.", true);
+			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			BlobItem item = this.FindBlob (blob);
 			if (item == null) {
 				TextBuffer message = new TextBuffer ();
@@ -1256,7 +1256,7 @@ namespace CloudStorage {
 			JY ("x-ms-blob-content-md5", item.W ());
 			JY ("x-ms-blob-content-type", item.T ());
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		public void SetBlobMetadata (string blob) {
@@ -1270,7 +1270,7 @@ namespace CloudStorage {
 
 			this.AddMetadataHeaders (metadata);
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1279,7 +1279,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void SetPageBlobProperties (string pageBlob, long newSize, int sequenceNumAction, long newSequenceNum) {
 			CheckContainer ();
-			this.Z (pageBlob, "PageBlob must be specified when calling this method.", true);
+			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (newSize != - 1 && (newSize < 0 || newSize % 512 != 0)) throw new ServiceException (202, "NewSize must be -1, or a value that is greater than or equal to 0 and a multiple of 512.");
 			if (sequenceNumAction < 0 || sequenceNumAction > 3) throw new ServiceException (202, "SequenceNumAction must be 0, 1, 2, or 3.");
 			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
@@ -1300,7 +1300,7 @@ namespace CloudStorage {
 				}
 			}
 
-			a (url.GetText (), 5, "");
+			SendTextRequest (url.GetText (), 5, "");
 		}
 
 		/// <summary>
@@ -1350,10 +1350,10 @@ namespace CloudStorage {
 			if (GetLength (blockListString) == 0) return;
 			StringList items = new StringList ();
 			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
-			if (items.x () == 0) throw new ServiceException (202, "Malformed block list string.");
+			if (items.GetCount () == 0) throw new ServiceException (202, "Malformed block list string.");
 			blocks.Clear ();
-			for (int i = 0; i < items.x (); i ++) {
-				string item = items.H (i);
+			for (int i = 0; i < items.GetCount (); i ++) {
+				string item = items.Get (i);
 				int blockListType;
 				if (Y ("C:", item, 2) == 0) blockListType = 0;
 				else if (Y ("U:", item, 2) == 0) blockListType = 1;
@@ -1394,7 +1394,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			JV ("snapshot", snapshotTime);
-			a (url.GetText (), 3, "");
+			SendTextRequest (url.GetText (), 3, "");
 			ReadBlobHeaders (blob, snapshotTime, item);
 		}
 
@@ -1516,29 +1516,29 @@ namespace CloudStorage {
 
 		private void ReadBlobHeaders (string blob, string snapshotTime, BlobItem item) {
 			item.q ();
-			item.Y (eO ("x-ms-access-tier"));
-			item.J (eO ("x-ms-access-tier-change-time"));
-			item.o (Compare ("true", eO ("x-ms-access-tier-inferred")) == 0);
-			item.g (eO ("x-ms-archive-status"));
-			item.K (eO ("Cache-Control"));
+			item.Y (GetResponseHeader ("x-ms-access-tier"));
+			item.J (GetResponseHeader ("x-ms-access-tier-change-time"));
+			item.o (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
+			item.g (GetResponseHeader ("x-ms-archive-status"));
+			item.K (GetResponseHeader ("Cache-Control"));
 			item.T (container.GetText ());
-			item.W (eO ("Content-Disposition"));
-			item.r (eO ("Content-Encoding"));
-			item.D (eO ("Content-Language"));
-			item.q (o (eO ("Content-Length")));
-			item.S (eO ("Content-MD5"));
-			item.Z (eO ("Content-Type"));
-			item.JY (eO ("x-ms-creation-time"));
-			item.JJ (eO ("ETag"));
-			item.Jo (Compare ("locked", eO ("x-ms-lease-status")) == 0);
-			item.Jm (Compare ("infinite", eO ("x-ms-lease-duration")) == 0);
-			item.JV (this.ParseLeaseState (eO ("x-ms-lease-state")));
-			item.Jg (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.W (GetResponseHeader ("Content-Disposition"));
+			item.r (GetResponseHeader ("Content-Encoding"));
+			item.D (GetResponseHeader ("Content-Language"));
+			item.q (o (GetResponseHeader ("Content-Length")));
+			item.S (GetResponseHeader ("Content-MD5"));
+			item.Z (GetResponseHeader ("Content-Type"));
+			item.JY (GetResponseHeader ("x-ms-creation-time"));
+			item.JJ (GetResponseHeader ("ETag"));
+			item.Jo (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.Jm (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.JV (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.Jg (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 			item.JK (blob);
 			item.Jf (snapshotTime);
-			item.JW (this.ParseBlobType (eO ("x-ms-blob-type")));
+			item.JW (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
 			if (item.Lh () == 1) {
-				item.JB (o (eO ("x-ms-blob-sequence-number")));
+				item.JB (o (GetResponseHeader ("x-ms-blob-sequence-number")));
 			}
 
 		}
@@ -1678,7 +1678,7 @@ namespace CloudStorage {
 				} else if (Compare ("BlobPrefix", a ()) == 0) {
 					e ("/EnumerationResults/Blobs", i, "/Name");
 					if (storePrefixList) {
-						this.prefixList.q (this.S ());
+						this.prefixList.Add (this.S ());
 					}
 
 					FirePrefixList (this.S ());
@@ -1724,17 +1724,17 @@ namespace CloudStorage {
 
 		private void ReadContainerHeaders (string name, ContainerItem item) {
 			item.J ();
-			item.x (eO ("ETag"));
-			item.I (Compare ("true", eO ("x-ms-has-immutability-policy")) == 0);
-			item.M (Compare ("true", eO ("x-ms-has-legal-hold")) == 0);
-			item.H (Compare ("locked", eO ("x-ms-lease-status")) == 0);
+			item.x (GetResponseHeader ("ETag"));
+			item.I (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
+			item.M (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
+			item.H (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
 			// The lease and boolean flags compare header text exactly: only "locked", "infinite"
 			// and "true" count. Any other value, or a missing header, gives false.
-			item.C (Compare ("infinite", eO ("x-ms-lease-duration")) == 0);
-			item.K (this.ParseLeaseState (eO ("x-ms-lease-state")));
-			item.a (FormatDate (eO ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.C (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.K (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.a (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 			item.p (name);
-			item.T (this.ParsePublicAccess (eO ("x-ms-blob-public-access")));
+			item.T (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
 		}
 
 		private void ParseContainerList () {
@@ -1801,10 +1801,10 @@ namespace CloudStorage {
 		}
 
 		private void ReadCopyHeaders () {
-			this.copyId.Set (eO ("x-ms-copy-id"));
-			copyProgress.Set (eO ("x-ms-copy-progress"));
-			this.copyStatus.Set (eO ("x-ms-copy-status"));
-			copyStatusDesc.Set (eO ("x-ms-copy-status-description"));
+			this.copyId.Set (GetResponseHeader ("x-ms-copy-id"));
+			copyProgress.Set (GetResponseHeader ("x-ms-copy-progress"));
+			this.copyStatus.Set (GetResponseHeader ("x-ms-copy-status"));
+			copyStatusDesc.Set (GetResponseHeader ("x-ms-copy-status-description"));
 		}
 
 		/// <summary>
@@ -1816,13 +1816,13 @@ namespace CloudStorage {
 			ObjectList headers = ts ();
 			for (int i = 0; i < headers.Count; i ++) {
 				ResponseHeader header = (ResponseHeader) headers [i];
-				headerName.Set (header.b ());
+				headerName.Set (header.GetName ());
 				if (headerName.StartsWith ("x-ms-meta-")) {
 					headerName.RemoveStart (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
 					entry.v (headerName.GetText ());
-					entry.e (header.n ());
+					entry.e (header.GetValue ());
 					entries.Add ((object) entry);
 				}
 
@@ -1865,7 +1865,7 @@ namespace CloudStorage {
 			Jm ("blockid", encodedId.GetText ());
 			JY ("x-ms-lease-id", leaseId.GetText ());
 			if (data != null) {
-				SendRequestBody (url.GetText (), 5, data.v (), data.l (), false);
+				SendRequestBody (url.GetText (), 5, data.ToArray (), data.Length (), false);
 			} else {
 				UploadData (url.GetText (), false);
 			}
@@ -1899,12 +1899,12 @@ namespace CloudStorage {
 			try {
 				eS (dataSize);
 				if (sendBuffer) {
-					SendRequestBody (url, 5, blobData.v (), blobData.l (), false);
+					SendRequestBody (url, 5, blobData.ToArray (), blobData.Length (), false);
 				} else {
 					// For a file-backed body the signer is given the real size, since no array
 					// length is available here.
 					signer.K (dataSize);
-					a (url, 5, "");
+					SendTextRequest (url, 5, "");
 				}
 
 			} finally {
@@ -1982,7 +1982,7 @@ namespace CloudStorage {
 				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
-				transferOffset += buffer.l ();
+				transferOffset += buffer.Length ();
 			} finally {
 				// Restored in finally, so a failed PutBlock does not leave the caller's
 				// AutoAddBlocks or EncodeBlockIds settings changed.
@@ -1995,8 +1995,8 @@ namespace CloudStorage {
 		private void AddCustomQueryParameters (bool skipExisting) {
 			for (int i = 0; i < this.queryParameters.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) this.queryParameters [i];
-				if (!(skipExisting && JX (rda, parameter.b ()))) {
-					Jm (parameter.b (), parameter.n ());
+				if (!(skipExisting && JX (rda, parameter.GetName ()))) {
+					Jm (parameter.GetName (), parameter.GetValue ());
 				}
 			}
 
@@ -2042,8 +2042,8 @@ namespace CloudStorage {
 				result.KeepRange (0, queryStart);
 				TextBuffer name = new TextBuffer ();
 				TextBuffer value = new TextBuffer ();
-				for (int i = 0; i < pairs.x (); i ++) {
-					name.Set (pairs.H (i));
+				for (int i = 0; i < pairs.GetCount (); i ++) {
+					name.Set (pairs.Get (i));
 					int separator = name.IndexOf ('=');
 					if (separator < 0 || ! (separator < name.Length () - 1)) {
 						value.Clear ();
@@ -2063,9 +2063,9 @@ namespace CloudStorage {
 			for (int i = 0; i < rda.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) rda [i];
 				result.Append (i > 0 ? '&' : '?');
-				result.AppendUrlEncoded (parameter.b ());
+				result.AppendUrlEncoded (parameter.GetName ());
 				result.Append ('=');
-				result.AppendUrlEncoded (parameter.n ());
+				result.AppendUrlEncoded (parameter.GetValue ());
 			}
 
 		}
@@ -2087,15 +2087,15 @@ namespace CloudStorage {
 				int colon = line.IndexOf (':');
 				if (! (colon < 0)) {
 					header = new HeaderEntry2 ();
-					header.p (line.GetText (), colon);
+					header.SetName (line.GetText (), colon);
 					line.RemoveStart (colon + 1);
 					line.Trim ();
-					header.Ps (line.GetText ());
+					header.SetValue (line.GetText ());
 					rcz.Add ((object) header);
 				} else if (header != null) {
 					line.Trim ();
-					header.PP (" " );
-					header.PP (line.GetText ());
+					header.AppendValue (" " );
+					header.AppendValue (line.GetText ());
 				}
 
 			}
@@ -2130,9 +2130,9 @@ namespace CloudStorage {
 			NameValuePair header = null;
 			for (int i = 0; i < rcz.Count; i ++) {
 				header = (NameValuePair) rcz [i];
-				headers.Append (header.b ());
+				headers.Append (header.GetName ());
 				headers.Append (": ");
-				headers.Append (header.n ());
+				headers.Append (header.GetValue ());
 				headers.Append ("\r\n");
 			}
 
@@ -2199,7 +2199,7 @@ namespace CloudStorage {
 		/// other code to 600.
 		/// </summary>
 		protected internal override void CheckServerError () {
-			string errorCode = eO ("x-ms-error-code");
+			string errorCode = GetResponseHeader ("x-ms-error-code");
 			if (! (GetLength (errorCode) > 0)) return;
 			TextBuffer message = new TextBuffer ();
 			try {

@@ -158,7 +158,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.m(data, remaining, bufferLength - remaining);
+				int read = inner.ReadUpTo(data, remaining, bufferLength - remaining);
 				// Assigns streamOpen as a side effect; -1 from the inner stream closes it and adds
 				// no bytes.
 				if ((streamOpen = read != -1) == false)
@@ -188,7 +188,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = await inner.M(data, remaining, bufferLength - remaining);
+				int read = await inner.ReadBytesAsync(data, remaining, bufferLength - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;
@@ -217,7 +217,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = inner.m(data, remaining, size - remaining);
+				int read = inner.ReadUpTo(data, remaining, size - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;
@@ -245,7 +245,7 @@ namespace CloudStorage
 			readPos = 0;
 			try
 			{
-				int read = await inner.M(data, remaining, size - remaining);
+				int read = await inner.ReadBytesAsync(data, remaining, size - remaining);
 				if ((streamOpen = read != -1) == false)
 				{
 					read = 0;
@@ -466,7 +466,7 @@ namespace CloudStorage
 				// Loops until a negative result, either -1 at end or -2 at the delimiter.
 				while ((size = await ReadBlockAsync(chunk)) >= 0)
 				{
-					ms.C(chunk, 0, size);
+					ms.Append(chunk, 0, size);
 				}
 			}
 			catch (IOException ioe)
@@ -474,7 +474,7 @@ namespace CloudStorage
 				throw new ApiException(ioe);
 			}
 
-			return decoder.Y(ms.M());
+			return decoder.Y(ms.ToArray());
 		}
 
 		/// <summary>
@@ -491,7 +491,7 @@ namespace CloudStorage
 				int size;
 				while ((size = await ReadBlockAsync(chunk)) >= 0)
 				{
-					ms.C(chunk, 0, size);
+					ms.Append(chunk, 0, size);
 				}
 			}
 			catch (IOException ioe)
@@ -499,7 +499,7 @@ namespace CloudStorage
 				throw new ApiException(ioe);
 			}
 
-			return ms.M();
+			return ms.ToArray();
 		}
 
 		/// <summary>

@@ -95,7 +95,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		SetStoreContentRange(v, 0, v.Length);
 	}
 	internal void SetStoreContentRange(byte[] v, int w, int x) {
-		storeContent = StringUtil2.U(v, w, x);
+		storeContent = StringUtil2.Copy(v, w, x);
 	}
 	internal byte[] GetStoreContent() {
 		return storeContent;
@@ -169,68 +169,68 @@ internal sealed class CertificateManager: CharsetHolder {
 		return exportedContent;
 	}
 	internal string GetOutputFormatName() {
-		if (StringUtil2.my(outputFormat, "OpenSSHPublicKey"))
+		if (StringUtil2.EqualsIgnoreCase(outputFormat, "OpenSSHPublicKey"))
 			return "OpenSSH";
 		return outputFormat;
 	}
 
 	protected internal override async Task<string> ProcessCommandAsync(CommandRequest coll)
 	{
-		if (coll.H("CertValidityTime")) {
-			if (coll.a()) return GetValidityTime().ToString();
-			SetValidityTime(coll.J());
-		} else if (coll.H("CertValidityOffset")) {
-			if (coll.a()) return validityOffset.ToString();
-			this.validityOffset = coll.J();
-		} else if (coll.H("CertKeyLength")) {
-			if (coll.a()) return GetKeyLength().ToString();
-			SetKeyLength(coll.J());
-		} else if (coll.H("CSP")) {
-			if (coll.a()) return GetCsp();
-			SetCsp(coll.U());
-		} else if (coll.H("CertKeyType")) {
-			if (coll.a()) return GetKeyType().ToString();
-			SetKeyType(coll.J());
-		} else if (coll.H("CertFriendlyName")) {
-			if (coll.a()) return (certificate != null) ? certificate.pU() : "";
-		} else if (coll.H("CertificateOutputFormat")) {
-			if (coll.a()) return outputFormat;
-			outputFormat = coll.e();
-		} else if (coll.H("ExportFormat")) {
-			if (coll.a()) return exportFormat;
-			SetExportFormat(coll.e());
+		if (coll.Matches("CertValidityTime")) {
+			if (coll.IsQuery()) return GetValidityTime().ToString();
+			SetValidityTime(coll.GetInt());
+		} else if (coll.Matches("CertValidityOffset")) {
+			if (coll.IsQuery()) return validityOffset.ToString();
+			this.validityOffset = coll.GetInt();
+		} else if (coll.Matches("CertKeyLength")) {
+			if (coll.IsQuery()) return GetKeyLength().ToString();
+			SetKeyLength(coll.GetInt());
+		} else if (coll.Matches("CSP")) {
+			if (coll.IsQuery()) return GetCsp();
+			SetCsp(coll.GetValue());
+		} else if (coll.Matches("CertKeyType")) {
+			if (coll.IsQuery()) return GetKeyType().ToString();
+			SetKeyType(coll.GetInt());
+		} else if (coll.Matches("CertFriendlyName")) {
+			if (coll.IsQuery()) return (certificate != null) ? certificate.pU() : "";
+		} else if (coll.Matches("CertificateOutputFormat")) {
+			if (coll.IsQuery()) return outputFormat;
+			outputFormat = coll.GetValue();
+		} else if (coll.Matches("ExportFormat")) {
+			if (coll.IsQuery()) return exportFormat;
+			SetExportFormat(coll.GetValue());
 			// Changing the export format turns private-key export back on.
 			exportPrivateKey = true;
-		} else if (coll.H("CertComment")) {
-			if (coll.a()) return certComment;
-			this.certComment = coll.U();
-		} else if (coll.H("ImportCertAction")) {
-			if (coll.a()) return importCertAction.ToString();
-			importCertAction = coll.J();
-		} else if (coll.H("CertSignatureAlgorithm")) {
-			if (coll.a()) return GetSignatureAlgorithm();
-			SetSignatureAlgorithm(coll.U());
-		} else if (coll.H("CertPublicKeyAlgorithm")) {
-			if (coll.a()) return GetPublicKeyAlgorithm();
-			SetPublicKeyAlgorithm(coll.U());
-		} else if (coll.H("ReplaceKey")) {
-			if (coll.a()) return replaceKey.ToString();
-			replaceKey = coll.T();
-		} else if (coll.H("KeyFormat")) {
-			if (coll.a()) return ChainValidator.fkx.ToString();
+		} else if (coll.Matches("CertComment")) {
+			if (coll.IsQuery()) return certComment;
+			this.certComment = coll.GetValue();
+		} else if (coll.Matches("ImportCertAction")) {
+			if (coll.IsQuery()) return importCertAction.ToString();
+			importCertAction = coll.GetInt();
+		} else if (coll.Matches("CertSignatureAlgorithm")) {
+			if (coll.IsQuery()) return GetSignatureAlgorithm();
+			SetSignatureAlgorithm(coll.GetValue());
+		} else if (coll.Matches("CertPublicKeyAlgorithm")) {
+			if (coll.IsQuery()) return GetPublicKeyAlgorithm();
+			SetPublicKeyAlgorithm(coll.GetValue());
+		} else if (coll.Matches("ReplaceKey")) {
+			if (coll.IsQuery()) return replaceKey.ToString();
+			replaceKey = coll.GetBool();
+		} else if (coll.Matches("KeyFormat")) {
+			if (coll.IsQuery()) return ChainValidator.fkx.ToString();
 			// KeyFormat is stored in a static field, so setting it affects every instance.
-			ChainValidator.fkx = coll.J();
-		} else if (coll.H("RequestSubjectAltNames")) {
-			if (coll.a()) return requestSubjectAltNames;
-			requestSubjectAltNames = coll.e();
-		} else if (coll.H("RequestUsageFlags")) {
-			if (coll.a()) return (requestUsageFlags).ToString();
-			this.requestUsageFlags = coll.J();
-		} else if (coll.H("RequestExtendedKeyUsage")) {
-			if (coll.a()) return this.requestExtendedKeyUsage;
-			this.requestExtendedKeyUsage = coll.e();
-		} else if (coll.H("CertUsageFlags")) {
-			if (coll.a()) {
+			ChainValidator.fkx = coll.GetInt();
+		} else if (coll.Matches("RequestSubjectAltNames")) {
+			if (coll.IsQuery()) return requestSubjectAltNames;
+			requestSubjectAltNames = coll.GetValue();
+		} else if (coll.Matches("RequestUsageFlags")) {
+			if (coll.IsQuery()) return (requestUsageFlags).ToString();
+			this.requestUsageFlags = coll.GetInt();
+		} else if (coll.Matches("RequestExtendedKeyUsage")) {
+			if (coll.IsQuery()) return this.requestExtendedKeyUsage;
+			this.requestExtendedKeyUsage = coll.GetValue();
+		} else if (coll.Matches("CertUsageFlags")) {
+			if (coll.IsQuery()) {
 				// With a certificate loaded, usage is read from and written to it. Without one,
 				// the value lives in the pending custom extension list under the key-usage OID
 				// 2.5.29.15.
@@ -244,7 +244,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					// The certificate's writable state is switched on only for this edit and
 					// restored in finally, so a failed setter does not leave it editable.
 					certificate.C(true);
-					certificate.g(coll.J());
+					certificate.g(coll.GetInt());
 				} finally {
 					certificate.C(state);
 				}
@@ -252,18 +252,18 @@ internal sealed class CertificateManager: CharsetHolder {
 				byte[] smime;
 				// A value of zero removes the pending key-usage extension instead of encoding an
 				// empty bit string.
-				if (coll.J() == 0) {
+				if (coll.GetInt() == 0) {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
 					// The flags are encoded into a DER value two bytes wide.
-					writer.j = StringUtil2.C(coll.J(), 2);
+					writer.j = StringUtil2.C(coll.GetInt(), 2);
 					smime = writer.b();
 				}
 				SetExtension("2.5.29.15", smime);
 			}
-		} else if (coll.H("CertUsage")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CertUsage")) {
+			if (coll.IsQuery()) {
 				var usage_bytes = this.certificate != null ? this.certificate.S("2.5.29.15") : this.GetExtension("2.5.29.15");
 				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
 			}
@@ -272,7 +272,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				var state = this.certificate.o();
 				try {
 					this.certificate.C(true);
-					this.certificate.T(coll.U());
+					this.certificate.T(coll.GetValue());
 				} finally {
 					this.certificate.C(state);
 				}
@@ -281,17 +281,17 @@ internal sealed class CertificateManager: CharsetHolder {
 				// The setter passes a string to the certificate but a number to the pending
 				// extension, so the text value must also parse as an integer when no certificate
 				// is loaded.
-				if (coll.J() == 0) {
+				if (coll.GetInt() == 0) {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
-					writer.j = StringUtil2.C(coll.J(), 2);
+					writer.j = StringUtil2.C(coll.GetInt(), 2);
 					smime = writer.b();
 				}
 				this.SetExtension("2.5.29.15", smime);
 			}
-		} else if (coll.H("SubjectAltNames") || coll.H("CertSubjectAltNames")) {
-			if (coll.a()) {
+		} else if (coll.Matches("SubjectAltNames") || coll.Matches("CertSubjectAltNames")) {
+			if (coll.IsQuery()) {
 				byte[] v = certificate != null ? certificate.S("2.5.29.17") : GetExtension("2.5.29.17");
 				return (v == null) ? "" : ChainValidator.et(v);
 			}
@@ -300,19 +300,19 @@ internal sealed class CertificateManager: CharsetHolder {
 					var state = certificate.o();
 					try {
 						certificate.C(true);
-						certificate.Y(coll.U());
+						certificate.Y(coll.GetValue());
 					} finally {
 						certificate.C(state);
 					}
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.eb(coll.U()).b();
+					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
-		} else if (coll.H("CertExtendedKeyUsage")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CertExtendedKeyUsage")) {
+			if (coll.IsQuery()) {
 				byte[] data = certificate != null ? certificate.S("2.5.29.37") : GetExtension("2.5.29.37");
 				return ChainValidator.Qv(data);
 			}
@@ -321,58 +321,58 @@ internal sealed class CertificateManager: CharsetHolder {
 				var state = certificate.o();
 				try {
 					certificate.C(true);
-					certificate.o(coll.U());
+					certificate.o(coll.GetValue());
 				} finally {
 					certificate.C(state);
 				}
 			} else {
-				byte[] smime = StringUtil2.VH(coll.U()) ? null : ChainValidator.Qe(coll.U());
+				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
-		} else if (coll.H("CertIsGenerated") && coll.a()) {
+		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
 			return ((certificate != null) && (certificate.vh())).ToString();
-		} else if (coll.H("ExportedCert")) {
-			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
-		} else if (coll.H("SavedCert") && coll.a()) {
-			return StringUtil2.VY(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
-		} else if (coll.H("JWKAlgorithm")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
+		} else if (coll.Matches("ExportedCert")) {
+			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
+			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+		} else if (coll.Matches("JWKAlgorithm")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.e());
-		} else if (coll.H("JWKKeyId")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
+			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.GetValue());
+		} else if (coll.Matches("JWKKeyId")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.e());
-		} else if (coll.H("JWKKeyOps")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
+			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.GetValue());
+		} else if (coll.Matches("JWKKeyOps")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.e());
-		} else if (coll.H("JWKUse")) {
-			if (coll.a()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
+			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.GetValue());
+		} else if (coll.Matches("JWKUse")) {
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.e());
-		} else if (coll.H("JWKExportX5C")) {
-			if (coll.a()) return Convert.ToString(jwkExportX5c);
-			this.jwkExportX5c = coll.T();
-		} else if (coll.H("CACertFilePaths")) {
-			if (coll.a()) return caCertFilePaths;
-			caCertFilePaths = coll.e();
-		} else if (coll.H("ImportCertFormat") && coll.a()) {
+			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.GetValue());
+		} else if (coll.Matches("JWKExportX5C")) {
+			if (coll.IsQuery()) return Convert.ToString(jwkExportX5c);
+			this.jwkExportX5c = coll.GetBool();
+		} else if (coll.Matches("CACertFilePaths")) {
+			if (coll.IsQuery()) return caCertFilePaths;
+			caCertFilePaths = coll.GetValue();
+		} else if (coll.Matches("ImportCertFormat") && coll.IsQuery()) {
 			return "";
-		} else if (coll.H("CSRKey")) {
-			if (coll.a()) {
+		} else if (coll.Matches("CSRKey")) {
+			if (coll.IsQuery()) {
 				var key = keys.S("CSRKey");
 				return (key == null) ? "" : ChainValidator.Qh(key);
 			}
@@ -381,9 +381,9 @@ internal sealed class CertificateManager: CharsetHolder {
 			try {
 				// Parse errors are rethrown as code 202 with the reason attached. A key that
 				// parses but holds only the public part is rejected afterward.
-				ChainValidator.et(pk, coll.e());
+				ChainValidator.et(pk, coll.GetValue());
 			} catch (Exception ex) {
-				throw new ApiException(202, "Invalid key: " + ApiException.b(ex));
+				throw new ApiException(202, "Invalid key: " + ApiException.ErrorMessage(ex));
 			}
 
 			if (!pk.dE())
@@ -394,67 +394,67 @@ internal sealed class CertificateManager: CharsetHolder {
 			keys.I("CSRKey");
 			pk.D("CSRKey");
 			keys.b(pk);
-		} else if (coll.H("CreatedKey") && coll.a()) {
+		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
 			if (!keys.fE()) return "";
 			return ChainValidator.eS(keys.fI(), "") + "\r\n" + ChainValidator.Qy(keys.fI());
-		} else if (coll.H("LogLevel")) {
-			if (coll.a()) return logLevel.ToString();
-			this.logLevel = coll.J();
-		} else if (coll.H("EncodeExportedCert")) {
-			if (coll.a()) return encodeExportedCert.ToString();
-			this.encodeExportedCert = coll.T();
-		} else if (coll.H("ImportCertStoreType")) {
-			if (coll.a()) return importCertStoreType.ToString();
-			importCertStoreType = coll.J();
-		} else if (coll.H("CertCustomExtensionCount")) {
-			if (coll.a()) return customExtensions.C().ToString();
+		} else if (coll.Matches("LogLevel")) {
+			if (coll.IsQuery()) return logLevel.ToString();
+			this.logLevel = coll.GetInt();
+		} else if (coll.Matches("EncodeExportedCert")) {
+			if (coll.IsQuery()) return encodeExportedCert.ToString();
+			this.encodeExportedCert = coll.GetBool();
+		} else if (coll.Matches("ImportCertStoreType")) {
+			if (coll.IsQuery()) return importCertStoreType.ToString();
+			importCertStoreType = coll.GetInt();
+		} else if (coll.Matches("CertCustomExtensionCount")) {
+			if (coll.IsQuery()) return customExtensions.C().ToString();
 			int count;
 			customExtensions.Clear();
 			// Setting the count throws away every existing custom extension and replaces them with
 			// that many empty ones; it does not resize the list.
-			for (count = 0; count < coll.J(); count++)
+			for (count = 0; count < coll.GetInt(); count++)
 				customExtensions.Add(new CustomExtension());
-		} else if (coll.H("CertCustomExtensionCritical")) {
+		} else if (coll.Matches("CertCustomExtensionCritical")) {
 			// Only the upper bound is checked here; a negative index is left to the list itself.
-			if (coll.H() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return wE.p().ToString();
-			wE.D(coll.T());
-		} else if (coll.H("CertCustomExtensionOID")) {
-			if (coll.H() >= customExtensions.C())
+			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return wE.p().ToString();
+			wE.D(coll.GetBool());
+		} else if (coll.Matches("CertCustomExtensionOID")) {
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return wE.W();
-			wE.M(coll.e());
-		} else if (coll.H("CertCustomExtensionValue")) {
-			if (coll.H() >= customExtensions.C())
+			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return wE.W();
+			wE.M(coll.GetValue());
+		} else if (coll.Matches("CertCustomExtensionValue")) {
+			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			CustomExtension wE = (CustomExtension)customExtensions.C(coll.H());
-			if (coll.a()) return StringUtil2.VW(wE.l());
-			wE.v(StringUtil2.Vx(coll.e()));
-		} else if (coll.H("X509Algorithm") && coll.a()) {
+			CustomExtension wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			if (coll.IsQuery()) return StringUtil2.VW(wE.l());
+			wE.v(StringUtil2.Vx(coll.GetValue()));
+		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.vB();
-		} else if (coll.H("X509SignatureAlgorithm") && coll.a()) {
+		} else if (coll.Matches("X509SignatureAlgorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.vG();
-		} else if (coll.H("SearchMachineStore")) {
-			if (coll.a()) return Convert.ToString(searchMachineStore);
-			searchMachineStore = coll.T();
-		} else if (coll.H("PKCS11DllPath")) {
+		} else if (coll.Matches("SearchMachineStore")) {
+			if (coll.IsQuery()) return Convert.ToString(searchMachineStore);
+			searchMachineStore = coll.GetBool();
+		} else if (coll.Matches("PKCS11DllPath")) {
 			if (pkcs11 == null)
 				pkcs11 = new Pkcs11Provider(null, this.awr);
 
-			if (coll.a()) return pkcs11.J();
-			pkcs11.E(coll.e());
-		} else if (coll.H("PKCS11CheckSlotEvent")) {
+			if (coll.IsQuery()) return pkcs11.J();
+			pkcs11.E(coll.GetValue());
+		} else if (coll.Matches("PKCS11CheckSlotEvent")) {
 			if (pkcs11 == null) return "";
 			return pkcs11.K().ToString();
-		} else if (coll.H("PKCS11ListSlots")) {
+		} else if (coll.Matches("PKCS11ListSlots")) {
 			if (pkcs11 == null) return "";
 			pkcs11.I();
 			string result = "";
@@ -467,9 +467,9 @@ internal sealed class CertificateManager: CharsetHolder {
 				}
 			}
 			return result;
-		} else if (coll.H("PKCS11ParseStore")) {
-			string input = coll.e();
-			var parts = StringUtil2.mf(input, ";");
+		} else if (coll.Matches("PKCS11ParseStore")) {
+			string input = coll.GetValue();
+			var parts = StringUtil2.Split(input, ";");
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
 			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
@@ -494,14 +494,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		string ext = GetOutputFormatName();
 
 		Hashtable ht = new Hashtable();
-		if (StringUtil2.my("JWK", ext))
+		if (StringUtil2.EqualsIgnoreCase("JWK", ext))
 			ht.Add("CertAttrs", certificate.U());
 
 		if (certComment.Length > 0)
 			ht.Add("Comment", certComment);
 
 		try {
-			if (StringUtil2.my("P7B", ext))
+			if (StringUtil2.EqualsIgnoreCase("P7B", ext))
 				exportedContent = certificate.pc();
 			else
 				exportedContent = ChainValidator.E(certificate.Z(), ext, false, "", ht);
@@ -510,7 +510,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		catch (ApiException ex) {
 			// Error 292 from the encoder means the format is unknown, and it is reported under the
 			// user-facing setting name.
-			if (ex.U() == 292) {
+			if (ex.GetCode() == 292) {
 				string msg = string.Format("CertificateOutputFormat \"{0}\" not supported.", outputFormat);
 				throw new ApiException(202, msg);
 			}
@@ -518,11 +518,11 @@ internal sealed class CertificateManager: CharsetHolder {
 			throw ex;
 		}
 
-		if (!StringUtil2.VH(sa)) {
+		if (!StringUtil2.IsNullOrEmpty(sa)) {
 			CertFileStream ipworksssl = null;
 			try {
 				ipworksssl = new CertFileStream(sa);
-				await ipworksssl.S(exportedContent, 0, exportedContent.Length);
+				await ipworksssl.WriteAsync(exportedContent, 0, exportedContent.Length);
 			}
 			catch (ApiException) {
 				// A null stream means the constructor failed, so the error is reported as an open
@@ -534,7 +534,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 			finally {
 				if (ipworksssl != null)
-					ipworksssl.uy();
+					ipworksssl.CloseStream();
 			}
 		}
 	}
@@ -581,8 +581,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				}
 				else if (storeType == 2) {
 					var pem = new CertFileStream(StringUtil2.Vm(storeContent));
-					pem.dj(certData);
-					pem.uy();
+					pem.Write(certData);
+					pem.CloseStream();
 				}
 				else
 					storeContent = StringUtil2.W(certData);
@@ -648,10 +648,10 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogInfo("Parsing the input certificate. (data: " + sa
 					+ ", password: " + (string.IsNullOrEmpty(sb) ? "" : "********")
 					+ ", subject: " + sc + ")");
-		LogStoreContent(StringUtil2.Vf(sa), "Input certificate");
+		LogStoreContent(StringUtil2.GetBytes(sa), "Input certificate");
 		CertificateContainer pfx = new CertificateContainer();
 		try {
-			pfx.p(StringUtil2.Vf(sa), sb);
+			pfx.p(StringUtil2.GetBytes(sa), sb);
 			pfx.T(sc);
 		} finally {
 			LogInfo(pfx.fs());
@@ -763,11 +763,11 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.W()));
 		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
 		// combination is encoded here.
-		if (exportCertificate.Y() && exportKey && (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat)))
+		if (exportCertificate.Y() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
 			exportedContent = ExportToPfx(sb);
 		else {
 			Hashtable ht = new Hashtable();
-			if (StringUtil2.my("JWK", _exportFormat)) {
+			if (StringUtil2.EqualsIgnoreCase("JWK", _exportFormat)) {
 				if (jwkExportX5c == true) {
 					CertificateHandle[] certChain = certificate.pm();
 					if (certChain != null && certChain.Length > 0) {
@@ -778,7 +778,7 @@ internal sealed class CertificateManager: CharsetHolder {
 							if (cc_indx > 0)
 								json_x5c += ", ";
 
-							string base64EncodedCertificate = StringUtil2.VY(StringUtil2.g(certChain[cc_indx].pj(), false));
+							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].pj(), false));
 
 							json_x5c += "\"" + base64EncodedCertificate + "\"";
 						}
@@ -805,7 +805,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("\n\tComment: " + certComment);
 				CollectionUtil.j(ht, "Comment", certComment);
 			}
-			if (StringUtil2.my("PFX", _exportFormat) || StringUtil2.my("PKCS12", _exportFormat))
+			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
 				CollectionUtil.j(ht, "FakeCertSubject", certificate.po());
 
 			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
@@ -813,24 +813,24 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogInfo("Successfully exported certificate.");
 		LogStoreContent(exportedContent, "Exported certificate content");
 		if (encodeExportedCert) {
-			if (StringUtil2.my(_exportFormat, "P7B") || StringUtil2.my(_exportFormat, "PKCS12") || StringUtil2.my(_exportFormat, "PFX"))
+			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX"))
 				LogInfo("Encoding the exported certificate data in Base64 format.");
 
-			if (StringUtil2.my(_exportFormat, "P7B"))
+			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B"))
 				exportedContent = StringUtil2.b(exportedContent, "PKCS7");
-			else if (StringUtil2.my(_exportFormat, "PFX") || StringUtil2.my(_exportFormat, "PKCS12"))
+			else if (StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12"))
 				exportedContent = StringUtil2.Y(exportedContent);
 		}
 
 		try {
-			if (!StringUtil2.VH(sa)) {
+			if (!StringUtil2.IsNullOrEmpty(sa)) {
 				LogInfo("Writing exported certificate data to file: " + sa + ".");
 				using (FileStream f = new FileStream(sa, FileMode.Create, FileAccess.Write, FileShare.None))
 					await f.WriteAsync(exportedContent, 0, exportedContent.Length);
 			}
 		}
 		catch (Exception ex) {
-			throw new ApiException(288, "Cannot export certificate: " + ApiException.b(ex));
+			throw new ApiException(288, "Cannot export certificate: " + ApiException.ErrorMessage(ex));
 		}
 	}
 
@@ -843,7 +843,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		keys.fT();
 
 		try {
-			string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+			string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
 			// to.
 			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
@@ -860,7 +860,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			keys.b(pk);
 		}
 		catch (Exception ex) {
-			throw new ApiException(202, "Key creation failed: " + ApiException.b(ex));
+			throw new ApiException(202, "Key creation failed: " + ApiException.ErrorMessage(ex));
 		}
 	}
 
@@ -915,7 +915,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				extensions.cM(entry);
 			}
 
-			if (!StringUtil2.VH(requestSubjectAltNames)) {
+			if (!StringUtil2.IsNullOrEmpty(requestSubjectAltNames)) {
 				CertificateExtension altNames = ChainValidator.eb(requestSubjectAltNames);
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
@@ -942,7 +942,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				extensions.cM(entry);
 			}
 
-			if (!StringUtil2.VH(requestExtendedKeyUsage)) {
+			if (!StringUtil2.IsNullOrEmpty(requestExtendedKeyUsage)) {
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.37");
@@ -976,13 +976,13 @@ internal sealed class CertificateManager: CharsetHolder {
 					ChainValidator.H(key, keyBlob, false, false, "");
 				}
 				else {
-					string type = StringUtil2.VH(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
+					string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 					key = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
 				}
 			}
 
 			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
-			return StringUtil2.VY(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
+			return StringUtil2.GetString(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
 			throw new ApiException(ex, 285, ex.Message);
@@ -998,16 +998,16 @@ internal sealed class CertificateManager: CharsetHolder {
 		CertificateStoreHandler store = certificate.D();
 		try {
 			result = store.A(sa, j, validityOffset, validityTime, signatureAlgorithm);
-			if (!StringUtil2.VH(result))
+			if (!StringUtil2.IsNullOrEmpty(result))
 				return result;
 		} catch (Exception ex) {
-			LogInfo("CSR signing via Windows API failed: " + ApiException.b(ex));
+			LogInfo("CSR signing via Windows API failed: " + ApiException.ErrorMessage(ex));
 		}
 
 		try {
 			result = ChainValidator.g(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
 		} catch (Exception ex) {
-			throw new ApiException(202, "CSR signing failed: " + ApiException.b(ex));
+			throw new ApiException(202, "CSR signing failed: " + ApiException.ErrorMessage(ex));
 		}
 		return result;
 	}
@@ -1024,7 +1024,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// PEM PKCS#7 input is unpacked to its certificate before the import into the current
 		// store.
-		if (ByteBuffer3.C(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
+		if (ByteBuffer3.StartsWith(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
 			LogInfo("Decoding signed CSR from PKCS#7 format.");
 
 			Pkcs7CertStore store7 = new Pkcs7CertStore();
@@ -1082,7 +1082,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	private string GetNullTerminatedString(byte[] buffer) {
 		// The string stops at the first zero byte in the buffer.
-		int length = ByteBuffer3.e(buffer, new byte[1]);
+		int length = ByteBuffer3.IndexOf(buffer, new byte[1]);
 		return StringUtil2.Y(buffer, 0, length);
 	}
 
@@ -1321,7 +1321,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								if (store == null) {
 									store = new SystemCertStore();
-									store.G(6, StringUtil2.Vf(path), (string)null);
+									store.G(6, StringUtil2.GetBytes(path), (string)null);
 									KeyCacheEntry entry = new KeyCacheEntry();
 									entry.Store = store;
 									entry.Timestamp = fileInfo.I();
@@ -1345,7 +1345,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								} catch {
 								}
 
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(cert.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.U())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1390,11 +1390,11 @@ internal sealed class CertificateManager: CharsetHolder {
 				for (int s = 0; s < storeTypes.Length; s++) {
 					bool found = false;
 					for (int n = 0; n < storeNames.Length; n++) {
-						fileStore.G(storeTypes[s], StringUtil2.Vf(storeNames[n]), string.Empty);
+						fileStore.G(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
 						try {
 							try {
 								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.S(root.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(root.pj(), trusted.U())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
 									errorStatus &= ~32;
@@ -1495,7 +1495,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (StringUtil2.VK(content))
 			content = StringUtil2.p(1, content);
 
-		LogMessage(3, label + ": \n" + StringUtil2.VY(content), "Certificate Store");
+		LogMessage(3, label + ": \n" + StringUtil2.GetString(content), "Certificate Store");
 	}
 
 	public void LogInfo(string message) {

@@ -130,18 +130,18 @@ namespace CloudStorage {
 		// Events of the connection (on its threads): they change the state and wake the waiting pump.
 		internal void OnTransportConnected(ApiException error) {
 			if (error == null && UseFirewall() && firewallState != 6) {
-				AsyncHelper.J(BeginFirewallAsync(CharsetHolder.Empty, 0, 0, true));
+				AsyncHelper.RunSync(BeginFirewallAsync(CharsetHolder.Empty, 0, 0, true));
 			}
 			else {
 				if (error != null) lastError = error;
-				AsyncHelper.J(OnConnectedAsync(error));
-				NotifyConnectionStatus("Connected", error == null ? 0 : error.U(), error == null ? "OK" : error.Y(), remoteHost + ":" + remotePort);
+				AsyncHelper.RunSync(OnConnectedAsync(error));
+				NotifyConnectionStatus("Connected", error == null ? 0 : error.GetCode(), error == null ? "OK" : error.GetMessage(), remoteHost + ":" + remotePort);
 			}
 			events.Release();
 		}
 
 		internal void OnTransportClosed(ApiException error) {
-			AsyncHelper.J(OnDisconnectedAsync(error ?? (lastError as ApiException)));
+			AsyncHelper.RunSync(OnDisconnectedAsync(error ?? (lastError as ApiException)));
 			lastError = null;
 			events.Release();
 		}
@@ -158,35 +158,35 @@ namespace CloudStorage {
 			if (firewallState == 1 || firewallState == 2 || firewallState == 3 || firewallState == 5 || firewallState == 7) {
 				ProcessRawResponse(data);
 				try {
-					AsyncHelper.J(ReadResponseAsync(data, true));
+					AsyncHelper.RunSync(ReadResponseAsync(data, true));
 				}
 				catch (ApiException ex) {
 					lastError = ex;
-					AsyncHelper.J(connection.ChangeStateAsync(false, false));
+					AsyncHelper.RunSync(connection.ChangeStateAsync(false, false));
 				}
 				return;
 			}
 			if (firewallState == 8) {
 				ProcessRawResponse(data);
 				try {
-					AsyncHelper.J(ReadFirewallResponseAsync(data, connection.GetLineMode()));
+					AsyncHelper.RunSync(ReadFirewallResponseAsync(data, connection.GetLineMode()));
 				}
 				catch (ApiException ex) {
 					lastError = ex;
-					AsyncHelper.J(connection.ChangeStateAsync(false, false));
+					AsyncHelper.RunSync(connection.ChangeStateAsync(false, false));
 				}
 				return;
 			}
 			bytesReceived += data.Length;
 			if (TakeWantedLine(data)) return;
-			AsyncHelper.J(SendBytesAsync(data, connection.GetLineMode()));
+			AsyncHelper.RunSync(SendBytesAsync(data, connection.GetLineMode()));
 		}
 
 		/// <summary>Waits for the next event of the connection; a timeout interrupts and fails.</summary>
 		private async Task ProcessEventsAsync() {
 			int wait = timeout > 0 ? timeout * 1000 : 50;
 			if (timerEnabled && timeout > 0) {
-				long left = timerStart + timeout * 1000L - MonotonicClock.v();
+				long left = timerStart + timeout * 1000L - MonotonicClock.NowMilliseconds();
 				if (left <= 0) {
 					timeoutExpired = true;
 					Interrupt();
@@ -206,7 +206,7 @@ namespace CloudStorage {
 		}
 
 		private void OnDisconnected() {
-			NotifyConnectionStatus("Disconnected", lastError is ApiException ? ((ApiException)lastError).U() : 0, lastError == null ? "OK" : lastError.Message, remoteHost + ":" + remotePort);
+			NotifyConnectionStatus("Disconnected", lastError is ApiException ? ((ApiException)lastError).GetCode() : 0, lastError == null ? "OK" : lastError.Message, remoteHost + ":" + remotePort);
 		}
 
 		internal override async Task CloseAsync() {
@@ -230,7 +230,7 @@ namespace CloudStorage {
 		}
 
 		private void StartTimer() {
-			timerStart = MonotonicClock.v();
+			timerStart = MonotonicClock.NowMilliseconds();
 			timerEnabled = true;
 			timeoutExpired = false;
 		}
@@ -428,17 +428,17 @@ namespace CloudStorage {
 			private readonly ByteBuffer3 data = new ByteBuffer3();
 
 			public void Add(byte[] bytes) { data.J(bytes); }
-			public void Append(byte[] bytes, int offset, int count) { data.C(bytes, offset, count); }
-			public int GetLength() { return data.H(); }
-			public byte ByteAt(int index) { return data.Z(index); }
-			public byte[] ToArray(int offset, int count) { return StringUtil2.CopyOf(data.M(), offset, count); }
+			public void Append(byte[] bytes, int offset, int count) { data.Append(bytes, offset, count); }
+			public int GetLength() { return data.GetCount(); }
+			public byte ByteAt(int index) { return data.GetByteAt(index); }
+			public byte[] ToArray(int offset, int count) { return StringUtil2.CopyOf(data.ToArray(), offset, count); }
 			/// <summary>The collected bytes as text (one char a byte), without a trailing CR.</summary>
 			public string ReadText() {
-				string text = data.K();
+				string text = data.ToRawString();
 				return text.EndsWith("\r", StringComparison.Ordinal) ? text.Substring(0, text.Length - 1) : text;
 			}
-			public void Clear() { data.x(); }
-			public void Reset() { data.x(); }
+			public void Clear() { data.Reset(); }
+			public void Reset() { data.Reset(); }
 		}
 
 		/// <summary>Posts connection events that arrive on another synchronization context to the one that connected.</summary>
@@ -452,8 +452,8 @@ namespace CloudStorage {
 
 			private void Post(Func<Task> step) {
 				SynchronizationContext context = session.asz as SynchronizationContext;
-				if (context == null) AsyncHelper.J(step());
-				else context.Post(state => AsyncHelper.J(step()), null);
+				if (context == null) AsyncHelper.RunSync(step());
+				else context.Post(state => AsyncHelper.RunSync(step()), null);
 			}
 		}
 
@@ -462,7 +462,7 @@ namespace CloudStorage {
 
 		/// <summary>Logs a connection message with its error.</summary>
 		private void T(string message, ApiException error) {
-			FireLog(error == null ? 2 : 1, error == null ? message : message + " " + error.Y(), "Info");
+			FireLog(error == null ? 2 : 1, error == null ? message : message + " " + error.GetMessage(), "Info");
 		}
 	}
 }
@@ -498,7 +498,7 @@ namespace CloudStorage {
 		/// <summary>Starts a listen from a clean state: no error of an earlier one is left pending.</summary>
 		protected internal void InitializeSettings() {
 			lastError = null;
-			D(null);
+			SetPendingError(null);
 		}
 		protected internal void ReportException(Exception error) {
 			FireLog(1, "Exception: " + error, "Error");

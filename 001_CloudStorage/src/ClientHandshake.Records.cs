@@ -17,12 +17,12 @@ namespace CloudStorage {
 		private byte[] BuildAeadRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
 			// Reserves 13 bytes ahead of the payload for the fields written before it.
 			ByteReader record = new ByteReader(13 + length);
-			record.fl(sequence);
-			record.H((byte)(contentType));
-			record.fC(PreviousContext.iij);
-			record.D(length);
-			record.c(data, offset, length);
-			return (context.J.x(record.l()));
+			record.WriteUInt64(sequence);
+			record.WriteByte((byte)(contentType));
+			record.WriteInt16(PreviousContext.iij);
+			record.WriteUInt16(length);
+			record.Write(data, offset, length);
+			return (context.J.x(record.ToArray()));
 		}
 
 		private byte[] BuildMacRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
@@ -33,14 +33,14 @@ namespace CloudStorage {
 			// sequence, 1 for the type, 2 for the length, then the data. A 20-byte secret, 40-byte
 			// pad and 100 data bytes give 171.
 			ByteReader input = new ByteReader((secret.Length + 8 + 1 + 2 + length + (innerPad.Length)));
-			input.M(secret);
-			input.M(innerPad);
-			input.fl(sequence);
-			input.H((byte)(contentType));
-			input.D(length);
-			input.c(data, offset, length);
+			input.Write(secret);
+			input.Write(innerPad);
+			input.WriteUInt64(sequence);
+			input.WriteByte((byte)(contentType));
+			input.WriteUInt16(length);
+			input.Write(data, offset, length);
 			string hashName = suite.fI();
-			byte[] innerHash = ComputeHashBytes(hashName, input.l());
+			byte[] innerHash = ComputeHashBytes(hashName, input.ToArray());
 			byte[] outerInput = HostNameMatcher.K(secret, suite.fv(), innerHash);
 			return (ComputeHashBytes(hashName, outerInput));
 		}
@@ -195,7 +195,7 @@ namespace CloudStorage {
 					}
 				}
 			}
-			return result.M();
+			return result.ToArray();
 		}
 
 		internal static string GetHashName(int scheme) {
@@ -215,58 +215,58 @@ namespace CloudStorage {
 
 		internal static string FormatCipherSuites(int[] suites) {
 			TextBuilder text = new TextBuilder();
-			text.uz("Cipher Suites:\r\n    ");
+			text.Append("Cipher Suites:\r\n    ");
 			for (int index = 0; index < suites.Length; index++) {
-				if (index > 0) text.uz(";\r\n    ");
-				text.uz(CipherSuiteNames.K(suites[index]));
+				if (index > 0) text.Append(";\r\n    ");
+				text.Append(CipherSuiteNames.K(suites[index]));
 			}
-			return (text.M());
+			return (text.GetText());
 		}
 
 		internal static string FormatSelectedVersion(int version) {
 			TextBuilder text = new TextBuilder();
-			text.uz("Selected TLS Version: ");
+			text.Append("Selected TLS Version: ");
 			switch (version) {
 				case 0x0303: {
-					text.uz("TLS1.2");
+					text.Append("TLS1.2");
 					break;
 				}
 				case 0x0302: {
-					text.uz("TLS1.1");
+					text.Append("TLS1.1");
 					break;
 				}
 				case 0x0301: {
-					text.uz("TLS1.0");
+					text.Append("TLS1.0");
 					break;
 				}
 				case 0x0300: {
-					text.uz("SSL3.0");
+					text.Append("SSL3.0");
 					break;
 				}
 				default: {
 					// Masks to the low 16 bits before the TLS1.3 check, so 0x10304 is tested as
 					// 0x0304.
 					if (TlsContext.a((short)((version)&(65535)))) {
-						text.uz("TLS1.3");
+						text.Append("TLS1.3");
 					} else {
-						text.uz(("Unknown (" + (version.ToString()) + ")"));
+						text.Append(("Unknown (" + (version.ToString()) + ")"));
 					}
 					break;
 				}
 			}
-			return (text.M());
+			return (text.GetText());
 		}
 
 		internal string DescribeEnabledVersions() {
 			TextBuilder text = new TextBuilder();
-			text.uz("Enabling TLS versions: ");
+			text.Append("Enabling TLS versions: ");
 			// Versions are listed from highest to lowest.
-			if (IsVersionFlagSet()) text.uz("TLS1.3 ");
-			if (IsSignatureFlagSet()) text.uz("TLS1.2 ");
-			if (IsHashFlagSet()) text.uz("TLS1.1 ");
-			if (IsCipherFlagSet()) text.uz("TLS1.0 ");
-			if (IsKeyExchangeFlagSet()) text.uz("SSL3.0");
-			return (text.M());
+			if (IsVersionFlagSet()) text.Append("TLS1.3 ");
+			if (IsSignatureFlagSet()) text.Append("TLS1.2 ");
+			if (IsHashFlagSet()) text.Append("TLS1.1 ");
+			if (IsCipherFlagSet()) text.Append("TLS1.0 ");
+			if (IsKeyExchangeFlagSet()) text.Append("SSL3.0");
+			return (text.GetText());
 		}
 
 		internal void LogMessage(string message) {  
@@ -304,8 +304,8 @@ namespace CloudStorage {
 
 		internal void LogRecord(ByteReader record, ByteReader encrypted, bool outgoing) {  
 			if (!(allowResumption)) return;
-			byte[] plain = record.l();
-			byte[] raw = encrypted != null ? encrypted.l() : CharsetHolder.awa;
+			byte[] plain = record.ToArray();
+			byte[] raw = encrypted != null ? encrypted.ToArray() : CharsetHolder.awa;
 			TextBuffer2 output = new TextBuffer2();
 			TextBuffer2 description = new TextBuffer2();
 
@@ -475,9 +475,9 @@ namespace CloudStorage {
 			int totalLength = pendingInput != null ? pendingInput.Length : 0;
 			ByteReader buffer = new ByteReader((totalLength + length));
 			if (totalLength > 0) {
-				buffer.M(pendingInput);
+				buffer.Write(pendingInput);
 			}
-			buffer.c(data, offset, length);
+			buffer.Write(data, offset, length);
 			try {
 				await ProcessFinishedAsync(buffer);
 			} catch (Exception caughtError) {
@@ -523,7 +523,7 @@ namespace CloudStorage {
 			if (alertListener != null) { alertListener.yf(wrapped); }
 			if (callbacks != null) {
 				CharsetHolder eventSource = callbacks as CharsetHolder;
-				if (eventSource != null) eventSource.FireError(wrapped.U(), cause.Message);
+				if (eventSource != null) eventSource.FireError(wrapped.GetCode(), cause.Message);
 			}
 			if (connectionState != 10) {
 				await RaiseAlertAsync(wrapped);

@@ -47,7 +47,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     delimiter.Clear();
     downloadAuthToken.Clear();
     downloadUrl.Clear();
-    requestBody.q();
+    requestBody.Clear();
     this.fileListToken.Clear();
     files.Clear();
     this.ifRevision.Clear();
@@ -135,11 +135,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public byte[] GetRequestBody() 
   {
-    return requestBody.v();
+    return requestBody.ToArray();
   }
   public void SetRequestBody(byte[] value) 
   {
-    requestBody.C(value);
+    requestBody.Set(value);
   }
 
 
@@ -293,19 +293,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     J(value, "<#[|]#>", stateParts);
     // Other resumable upload states are not yet supported; therefore, 2 or 4 elements are
     // expected here.
-    if (stateParts.x() != 2 && !(stateParts.x() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
-    this.largeFileId.Set(stateParts.H(0));
-    nextPartNumber = stateParts.n(1);
+    if (stateParts.GetCount() != 2 && !(stateParts.GetCount() == 4)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
+    this.largeFileId.Set(stateParts.Get(0));
+    nextPartNumber = stateParts.GetInt(1);
     // A part number of zero or less is rejected, because UploadLargeFile treats a stored
     // largeFileId as a resume and continues from nextPartNumber.
     if (!(nextPartNumber > 0)) throw new ServiceException(202, "Invalid ResumableUploadState value.");
 
     // With 2 fields, any part URL and token already held are kept, and UploadLargeFile fetches a
     // new pair if either is missing.
-    if (stateParts.x() == 4)
+    if (stateParts.GetCount() == 4)
     {
-      partUploadUrl.Set(stateParts.H(2));
-      this.partUploadAuthToken.Set(stateParts.H(3));
+      partUploadUrl.Set(stateParts.Get(2));
+      this.partUploadAuthToken.Set(stateParts.Get(3));
     }
   }
 
@@ -341,109 +341,109 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 //Get/Set Property Logic...
   protected internal override string GetOrSetProperty(ConfigLine property) 
   {
-    if (property.l("APIURL") && property.p())
+    if (property.Is("APIURL") && property.IsGet())
     {
       return apiUrl.GetText();
     }
-    else if (property.l("APIVersion") && property.p())
+    else if (property.Is("APIVersion") && property.IsGet())
     {
       return "v2";
     }
-    else if (property.l("ClientModifiedTime") && property.p())
+    else if (property.Is("ClientModifiedTime") && property.IsGet())
     {
       return clientModifiedTime.GetText();
     }
-    else if (property.l("ClientModifiedTime") && !property.p())
+    else if (property.Is("ClientModifiedTime") && !property.IsGet())
     {
-      clientModifiedTime.Set(property.e());
+      clientModifiedTime.Set(property.GetValue());
     }
-    else if (property.l("DownloadAuthToken") && property.p())
+    else if (property.Is("DownloadAuthToken") && property.IsGet())
     {
       return downloadAuthToken.GetText();
     }
-    else if (property.l("DownloadAuthToken") && !property.p())
+    else if (property.Is("DownloadAuthToken") && !property.IsGet())
     {
-      downloadAuthToken.Set(property.e());
+      downloadAuthToken.Set(property.GetValue());
     }
-    else if (property.l("DownloadURL") && property.p())
+    else if (property.Is("DownloadURL") && property.IsGet())
     {
       return downloadUrl.GetText();
     }
-    else if (property.l("DownloadURL") && !property.p())
+    else if (property.Is("DownloadURL") && !property.IsGet())
     {
-      downloadUrl.Set(property.e());
+      downloadUrl.Set(property.GetValue());
     }
-    else if (property.l("FragmentSize") && property.p())
+    else if (property.Is("FragmentSize") && property.IsGet())
     {
       return GetFragmentSize().ToString() ?? "";
     }
-    else if (property.l("FragmentSize") && !property.p())
+    else if (property.Is("FragmentSize") && !property.IsGet())
     {
-      SetFragmentSize(property.W());
+      SetFragmentSize(property.IntValue());
     }
-    else if (property.l("IfRevision") && property.p())
+    else if (property.Is("IfRevision") && property.IsGet())
     {
       return this.ifRevision.GetText();
     }
-    else if (property.l("IfRevision") && !property.p())
+    else if (property.Is("IfRevision") && !property.IsGet())
     {
-      this.ifRevision.Set(property.e());
+      this.ifRevision.Set(property.GetValue());
     }
-    else if (property.l("ListWithMetadata") && property.p())
+    else if (property.Is("ListWithMetadata") && property.IsGet())
     {
       return listWithMetadata ? "True" : "False";
     }
-    else if (property.l("ListWithMetadata") && !property.p())
+    else if (property.Is("ListWithMetadata") && !property.IsGet())
     {
-      listWithMetadata = property.g();
+      listWithMetadata = property.BoolValue();
     }
-    else if (property.l("MaxAppKeyResults") && property.p())
+    else if (property.Is("MaxAppKeyResults") && property.IsGet())
     {
       return this.GetMaxAppKeyResults().ToString() ?? "";
     }
-    else if (property.l("MaxAppKeyResults") && !property.p())
+    else if (property.Is("MaxAppKeyResults") && !property.IsGet())
     {
-      SetMaxAppKeyResults(property.W());
+      SetMaxAppKeyResults(property.IntValue());
     }
-    else if (property.l("MaxPartResults") && property.p())
+    else if (property.Is("MaxPartResults") && property.IsGet())
     {
       return GetMaxPartResults().ToString() ?? "";
     }
-    else if (property.l("MaxPartResults") && !property.p())
+    else if (property.Is("MaxPartResults") && !property.IsGet())
     {
-      this.SetMaxPartResults(property.W());
+      this.SetMaxPartResults(property.IntValue());
     }
-    else if (property.l("MaxResults") && property.p())
+    else if (property.Is("MaxResults") && property.IsGet())
     {
       return GetMaxResults().ToString() ?? "";
     }
-    else if (property.l("MaxResults") && !property.p())
+    else if (property.Is("MaxResults") && !property.IsGet())
     {
-      this.SetMaxResults(property.W());
+      this.SetMaxResults(property.IntValue());
     }
-    else if (property.l("ResumableUploadState") && property.p())
+    else if (property.Is("ResumableUploadState") && property.IsGet())
     {
       return this.GetResumableUploadState();
     }
-    else if (property.l("ResumableUploadState") && !property.p())
+    else if (property.Is("ResumableUploadState") && !property.IsGet())
     {
-      SetResumableUploadState(property.e());
+      SetResumableUploadState(property.GetValue());
     }
-    else if (property.l("SendMetadataOnCopy") && property.p())
+    else if (property.Is("SendMetadataOnCopy") && property.IsGet())
     {
       return sendMetadataOnCopy ? "True" : "False";
     }
-    else if (property.l("SendMetadataOnCopy") && !property.p())
+    else if (property.Is("SendMetadataOnCopy") && !property.IsGet())
     {
-      sendMetadataOnCopy = property.g();
+      sendMetadataOnCopy = property.BoolValue();
     }
-    else if (property.l("SimpleUploadLimit") && property.p())
+    else if (property.Is("SimpleUploadLimit") && property.IsGet())
     {
       return GetSimpleUploadLimit().ToString() ?? "";
     }
-    else if (property.l("SimpleUploadLimit") && !property.p())
+    else if (property.Is("SimpleUploadLimit") && !property.IsGet())
     {
-      this.SetSimpleUploadLimit(property.a());
+      this.SetSimpleUploadLimit(property.LongValue());
     }
     else
     {
@@ -457,18 +457,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_cancel_large_file", url);
     Jm("fileId", multipartFileId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
   public void AddFileInfo(string name, string value) 
   {
-    JB(name, "Name must be specified when calling this method.");
+    RequireValue(name, "Name must be specified when calling this method.");
 
     FileInfoEntry entry = new FileInfoEntry();
     entry.J(name);
@@ -485,8 +485,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void Authorize2() 
   {
-    JB(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
-    JB(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
+    RequireValue(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+    RequireValue(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
 
     QM(0);
     base.QQ(this.applicationKeyId.GetText());
@@ -494,7 +494,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
     // key id and key set just before are used instead.
     authContext = -1;
-    a("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
+    SendTextRequest("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
     ParseAuthorizeResponse();
   }
 
@@ -503,7 +503,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     // N marks a multi-request operation. While it is set, SendRequestBody does not perform its
     // per-request step, and the finally block clears N and resets once the whole sequence ends.
@@ -525,20 +525,20 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer url = new TextBuffer();
       BuildApiUrl("b2_finish_large_file", url);
       ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       this.WriteRaw("fileId", multipartFileId);
-      HeaderWriter.K("partSha1Array");
-      HeaderWriter.jM();
+      HeaderWriter.SetNextName("partSha1Array");
+      HeaderWriter.BeginArray();
       B2PartInfo part = null;
       // The SHA1 values are written in the order the parts were listed.
       for (int i = 0; i < partList.Count; i++) 
       {
         part = (B2PartInfo)partList[i];
-        HeaderWriter.b(part.x(), 2);
+        HeaderWriter.WriteValue(part.x(), 2);
       }
-      HeaderWriter.jV();
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndArray();
+      HeaderWriter.EndObject();
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     }
     finally
     {
@@ -552,13 +552,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
-    this.Z(destFileName, "DestFileName must be specified when calling this method.", true);
+    this.RequireValue(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.RequireValue(destFileName, "DestFileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_file", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("sourceFileId", srcFileId);
     WriteStringField("destinationBucketId", destBucketId, 2);
     this.WriteRaw("fileName", destFileName);
@@ -578,8 +578,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       this.WriteRaw("metadataDirective", "COPY");
     }
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -590,19 +590,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(srcFileId, "SrcFileId must be specified when calling this method.", true);
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(srcFileId, "SrcFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_copy_part", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("sourceFileId", srcFileId);
     this.WriteRaw("largeFileId", multipartFileId);
     WriteInt("partNumber", partNumber);
     WriteStringField("range", base.R.GetText(), 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -610,8 +610,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    JB(keyName, "KeyName must be specified when calling this method.");
-    JB(capabilities, "Capabilities cannot be empty.");
+    RequireValue(keyName, "KeyName must be specified when calling this method.");
+    RequireValue(capabilities, "Capabilities cannot be empty.");
     // A prefix restriction needs a bucket restriction, so a prefix without a bucket id is rejected
     // before any request is made.
     if (GetLength(allowedBucketId) == 0 && GetLength(allowedPrefix) > 0) throw new ServiceException(202, "A value must be specified for AllowedBucketId in order to specify a value for AllowedPrefix.");
@@ -620,7 +620,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_create_key", url);
     J(capabilities, ",", capabilityList);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteArray("capabilities", capabilityList, 2);
     this.WriteRaw("keyName", keyName);
@@ -631,8 +631,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     WriteStringField("bucketId", allowedBucketId, 2);
     WriteStringField("namePrefix", allowedPrefix, 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/applicationKeyId");
     rdf.Set(base.NodeText());
@@ -649,20 +649,20 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
+    this.RequireValue(bucketName, "BucketName must be specified when calling this method.", true);
     // An empty bucket type defaults to a private bucket.
     if (GetLength(bucketType) == 0) bucketType = "allPrivate";
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_create_bucket", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteRaw("bucketName", bucketName);
     this.WriteRaw("bucketType", bucketType);
     this.WriteFileInfo("bucketInfo", false);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/bucketId");
     return base.NodeText();
@@ -673,12 +673,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(keyId, "KeyId must be specified when calling this method.", true);
+    this.RequireValue(keyId, "KeyId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_key", url);
     Jm("applicationKeyId", keyId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
@@ -686,13 +686,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_bucket", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
   }
 
 
@@ -700,8 +700,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     try
     {
@@ -714,11 +714,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       BuildApiUrl("b2_delete_file_version", url);
       // The version ids are deleted in reverse of the order they were found. An empty id list
       // sends no delete request.
-      for (int i = fileIds.x() - 1; !(i < 0); i--) 
+      for (int i = fileIds.GetCount() - 1; !(i < 0); i--) 
       {
         Jm("fileName", fileName);
-        Jm("fileId", fileIds.H(i));
-        a(url.GetText(), 1, "");
+        Jm("fileId", fileIds.Get(i));
+        SendTextRequest(url.GetText(), 1, "");
       }
     }
     finally
@@ -733,7 +733,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     try
     {
@@ -748,7 +748,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // from the id first.
       Jm("fileName", info.T());
       Jm("fileId", fileId);
-      a(url.GetText(), 1, "");
+      SendTextRequest(url.GetText(), 1, "");
     }
     finally
     {
@@ -778,8 +778,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     else if (downloadUrl.Length() == 0) throw new ServiceException(202, "The DownloadURL config cannot be empty; call Authorize() or set it manually.");
 
-    this.Z(bucketName, "BucketName must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketName, "BucketName must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     url.Set(downloadUrl.GetText());
@@ -799,7 +799,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_download_file_by_id", url);
@@ -812,13 +812,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     Jm("bucketId", bucketId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/buckets");
     // An id that matches no bucket returns an empty list, which is turned into a not_found error
@@ -836,8 +836,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    JB(allowedBucketId, "AllowedBucketId must be specified when calling this method.");
-    JB(allowedPrefix, "AllowedPrefix must be specified when calling this method.");
+    RequireValue(allowedBucketId, "AllowedBucketId must be specified when calling this method.");
+    RequireValue(allowedPrefix, "AllowedPrefix must be specified when calling this method.");
     // The upper bound 604800 is seven days in seconds (7 × 86400).
     if (validityDuration < 1 || validityDuration > 604800) throw new ServiceException(202, "ValidityDuration must be a value in the range 1 to 604800, inclusive");
 
@@ -846,7 +846,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("bucketId", allowedBucketId);
     Jm("fileNamePrefix", allowedPrefix);
     JJ("validDurationInSeconds", validityDuration); // Must not be 0.
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/authorizationToken");
     return base.NodeText();
@@ -857,7 +857,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(fileId, "FileId must be specified when calling this method.", true);
+    this.RequireValue(fileId, "FileId must be specified when calling this method.", true);
 
     B2FileInfo info = new B2FileInfo();
     GetFileInfo(fileId, info);
@@ -874,14 +874,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_hide_file", url);
     Jm("bucketId", bucketId);
     Jm("fileName", fileName);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -897,7 +897,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     Jm("accountId", accountInfo.p());
     U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
     JV("startApplicationKeyId", this.keyPagingToken.GetText());
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
@@ -923,7 +923,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_buckets", url);
     Jm("accountId", accountInfo.p());
     JV("bucketId", accountInfo.U());
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     this.buckets.Clear();
     this.ParseBucketList(listWithMetadata, false);
@@ -934,7 +934,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(0, bucketId);
   }
@@ -944,7 +944,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(2, bucketId);
   }
@@ -954,7 +954,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     this.ListFiles(1, bucketId);
   }
@@ -964,7 +964,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     ListPartsPage(multipartFileId, maxPartResults, true, parts, partPagingToken);
   }
@@ -976,7 +976,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // Only methods 1, 2 and 3 are accepted, matching the GET, POST and HEAD uses elsewhere in this
     // class.
     if (method != 1 && method != 3 && method != 2) throw new ServiceException(202, "HttpMethod must be GET, HEAD, or POST.");
-    JB(operation, "Operation must be specified when calling this method.");
+    RequireValue(operation, "Operation must be specified when calling this method.");
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
@@ -997,19 +997,19 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_start_large_file", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("bucketId", bucketId);
     this.WriteRaw("fileName", fileName);
     this.WriteRaw("contentType", contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
     this.WriteFileInfo("fileInfo", false);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/fileId");
     return base.NodeText();
@@ -1024,12 +1024,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_update_bucket", url);
     ResetHeaderWriter();
-    HeaderWriter.jf();
+    HeaderWriter.BeginObject();
     this.WriteRaw("accountId", accountInfo.p());
     this.WriteRaw("bucketId", bucketId);
     WriteStringField("bucketType", bucketType, 2);
@@ -1042,8 +1042,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       WriteLong("ifRevisionIs", this.ifRevision.ToLong());
     }
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
 
 
@@ -1051,8 +1051,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(bucketId, "BucketId must be specified when calling this method.", true);
-    this.Z(fileName, "FileName must be specified when calling this method.", true);
+    this.RequireValue(bucketId, "BucketId must be specified when calling this method.", true);
+    this.RequireValue(fileName, "FileName must be specified when calling this method.", true);
 
     // -1 disables the size check, so every upload goes through the simple path.
     if (!(SimpleUploadLimit == -1L))
@@ -1118,7 +1118,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     this.EnsureAuthorized();
 
-    this.Z(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
+    this.RequireValue(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
 
     try
     {
@@ -1147,8 +1147,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // A fileInfo or bucketInfo field with nothing in it is left out of the request entirely.
     if (!always && metadata.Count == 0 && !includeModifiedTime) return;
-    HeaderWriter.K(fieldName);
-    HeaderWriter.jf();
+    HeaderWriter.SetNextName(fieldName);
+    HeaderWriter.BeginObject();
     if (includeModifiedTime)
     {
       this.WriteRaw("src_last_modified_millis", clientModifiedTime.GetText());
@@ -1160,7 +1160,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       entry = (FileInfoEntry)metadata[i];
       this.WriteRaw(entry.g(), entry.v());
     }
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
   }
 
 //Private Methods...
@@ -1211,7 +1211,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     url.AppendUrlEncoded(fileName);
     try 
     {
-      a(url.GetText(), 3, "");
+      SendTextRequest(url.GetText(), 3, "");
       // The HEAD request succeeding means the file can be accessed. Any service error, whatever
       // its cause, is reported as false.
       return true;
@@ -1232,7 +1232,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
     Jm("fileId", fileId);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     this.ParseFileEntry("/json", info);
   }
 
@@ -1291,13 +1291,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // file id, as built after the previous page. startFileId is added only when both parts
           // are present.
           J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
-          Jm("startFileName", tokenParts.H(0));
-          e(tokenParts.x() == 2, "startFileId", tokenParts.H(1));
+          Jm("startFileName", tokenParts.Get(0));
+          e(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
         }
         break;
       }
     }
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing file list unless iterating with an existing subclass
     // ListFiles instance.
@@ -1368,7 +1368,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       Jm("prefix", fileName);
       JV("startFileName", startFileName.GetText());
       JV("startFileId", startFileId.GetText());
-      a(url.GetText(), 1, "");
+      SendTextRequest(url.GetText(), 1, "");
 
       this.SetPath("/json/files");
       int count = base.ChildCount();
@@ -1379,7 +1379,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         // name matches are kept.
         if (Compare(fileName, base.NodeText()) != 0) continue;
         AppendIndexed("/json/files", i, "/fileId");
-        fileIds.q(base.NodeText());
+        fileIds.Add(base.NodeText());
       }
 
       // If there were more results to be had for this name prefix, begin again with
@@ -1405,7 +1405,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
     U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
@@ -1706,7 +1706,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
     Jm(forPart ? "fileId" : "bucketId", id);
-    a(uploadUrl.GetText(), 1, "");
+    SendTextRequest(uploadUrl.GetText(), 1, "");
 
     this.SetPath("/json/uploadUrl");
     uploadUrl.Set(base.NodeText());
@@ -1805,11 +1805,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       bool hasBody = eh(sourcePath.GetText());
       if (hasBody)
       {
-        SendRequestBody(uploadUrl, 2, requestBody.v(), requestBody.l(), true);
+        SendRequestBody(uploadUrl, 2, requestBody.ToArray(), requestBody.Length(), true);
       }
       else 
       {
-        a(uploadUrl, 2, "");
+        SendTextRequest(uploadUrl, 2, "");
       }
     }
     finally
@@ -1865,11 +1865,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     base.Nj(this.partUploadAuthToken.GetText());
     base.S("X-Bz-Part-Number", nextPartNumber);
     this.q("X-Bz-Content-Sha1", sha1);
-    SendRequestBody(partUploadUrl.GetText(), 2, part.v(), part.l(), true);
+    SendRequestBody(partUploadUrl.GetText(), 2, part.ToArray(), part.Length(), true);
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
     // finishing.
-    transferOffset += part.l();
+    transferOffset += part.Length();
     // The part number advances only after a send that did not throw, so a failed part is resent
     // under the same number.
     nextPartNumber++;
@@ -1888,7 +1888,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < extraParams.Count; i++) 
     {
       NameValuePair param = (NameValuePair)extraParams[i];
-      Jm(param.b(), param.n());
+      Jm(param.GetName(), param.GetValue());
     }
 
     // Re-create the URL with the query string pairs taken into the parameter list.
@@ -1903,9 +1903,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
-      for (int i = 0; i < pairs.x(); i++)
+      for (int i = 0; i < pairs.GetCount(); i++)
       {
-        name.Set(pairs.H(i));
+        name.Set(pairs.Get(i));
         int separator = name.IndexOf('=');
         // A pair with no '=' or with nothing after it gets an empty value. A pair starting with
         // '=' has no name and is dropped. Example: "a=1&b&=x" keeps a=1 and b= and drops =x.
@@ -1929,9 +1929,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       NameValuePair pair = (NameValuePair)rda[i];
       result.Append(i > 0 ? '&' : '?');
-      result.AppendUrlEncoded(pair.b());
+      result.AppendUrlEncoded(pair.GetName());
       result.Append('=');
-      result.AppendUrlEncoded(pair.n());
+      result.AppendUrlEncoded(pair.GetValue());
     }
   }
 
@@ -1953,17 +1953,17 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       if (colon >= 0) // New header.
       {
         header = new HeaderEntry2();
-        header.p(line.GetText(), colon);
+        header.SetName(line.GetText(), colon);
         line.RemoveStart(colon + 1);
         line.Trim();
-        header.Ps(line.GetText());
+        header.SetValue(line.GetText());
         rcz.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
         line.Trim();
-        header.PP(" ");
-        header.PP(line.GetText());
+        header.AppendValue(" ");
+        header.AppendValue(line.GetText());
       }
     }
   }
@@ -1976,9 +1976,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < rcz.Count; i++) 
     {
       header = (NameValuePair)rcz[i];
-      headers.Append(header.b());
+      headers.Append(header.GetName());
       headers.Append(": ");
-      headers.Append(header.n());
+      headers.Append(header.GetValue());
       headers.Append("\r\n");
     }
     base.SetOtherHeaders(headers.GetText());
@@ -2046,9 +2046,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.ResetContentWriter();
     try 
     {
-      base.ContentWriter.I(response.GetText());
-      base.ContentWriter.jI();
-      base.ContentWriter.M("/json/code");
+      base.ContentWriter.AppendInput(response.GetText());
+      base.ContentWriter.Parse();
+      base.ContentWriter.SelectPath("/json/code");
       message.Format("Server Error [%s]", new object[]{base.NodeText()});
       if (base.PathExists("/json/message") && !IsNull()) 
       {

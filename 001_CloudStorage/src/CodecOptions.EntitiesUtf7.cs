@@ -12,13 +12,13 @@ internal sealed partial class CodecOptions : IConnectionSettings
         byte[] chunk = new byte[1000];
         // The whole stream is buffered before decoding, so an entity split across two 1000-byte
         // chunks is still recognized.
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = StringUtil2.VY(received.M());
+        string text = StringUtil2.GetString(received.ToArray());
         TextBuilder result = new TextBuilder();
         TextBuilder entity = new TextBuilder();
         bool inEntity = false;
@@ -31,51 +31,51 @@ internal sealed partial class CodecOptions : IConnectionSettings
             {
                 if (current == ';')
                 {
-                    string name = entity.M();
+                    string name = entity.GetText();
                     // Numeric references are parsed as decimal only, from the text after '#'. A
                     // hex form such as "#x41" or a non-numeric body makes int.Parse throw.
                     if (name.StartsWith("#", StringComparison.Ordinal))
                     {
-                        int code = int.Parse(StringUtil2.md(name, 1));
-                        result.uz(pY(code));
-                    } else if (StringUtil2.my(name, "lt"))
+                        int code = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                        result.Append(pY(code));
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "lt"))
                     {
-                        result.uz('<');
-                    } else if (StringUtil2.my(name, "gt"))
+                        result.Append('<');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "gt"))
                     {
-                        result.uz('>');
-                    } else if (StringUtil2.my(name, "apos"))
+                        result.Append('>');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "apos"))
                     {
-                        result.uz('\'');
-                    } else if (StringUtil2.my(name, "quot"))
+                        result.Append('\'');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "quot"))
                     {
-                        result.uz('"');
-                    } else if (StringUtil2.my(name, "amp"))
+                        result.Append('"');
+                    } else if (StringUtil2.EqualsIgnoreCase(name, "amp"))
                     {
-                        result.uz('&');
+                        result.Append('&');
                     }
 
                     inEntity = false;
-                    entity.M(0);
+                    entity.SetLength(0);
                     name = null;
                 } else
                 {
-                    entity.uz(current);
+                    entity.Append(current);
                 }
             } else if (current == '&')
             {
                 inEntity = true;
             } else
             {
-                result.uz(current);
+                result.Append(current);
             }
         }
 
         // An entity left open at end of text is restored without its leading '&'. For example,
         // "a&b" yields "ab".
-        if (entity.x() > 0)
-            result.uz(entity.M());
-        this.c.dj(this.awn.o(result.M()));
+        if (entity.GetLength() > 0)
+            result.Append(entity.GetText());
+        this.c.Write(this.awn.o(result.GetText()));
     }
 
     private async Task EncodeEntities()
@@ -83,13 +83,13 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         if (!(text is null))
         {
             TextBuilder result = new TextBuilder(text.Length);
@@ -111,50 +111,50 @@ internal sealed partial class CodecOptions : IConnectionSettings
                             next = text[index + 1];
                             if (char.IsSurrogatePair(current, next))
                             {
-                                result.uz("&#" + r(current, next) + ";");
+                                result.Append("&#" + r(current, next) + ";");
                                 index++;
                             }
-                            else { result.uz("&#" + (int)current + ";"); }
+                            else { result.Append("&#" + (int)current + ";"); }
                         }
                     }
-                    else { result.uz("&#" + (int)current + ";"); }
+                    else { result.Append("&#" + (int)current + ";"); }
                 }
                 else if (current < 32 && (current == '\t' || current == '\n' || current == '\r'))
                 {
-                    result.uz(current);
+                    result.Append(current);
                 }
                 else
                 {
                     switch (current)
                     {
                         case '<':
-                            result.uz("&lt;");
+                            result.Append("&lt;");
                             break;
 
                         case '>':
-                            result.uz("&gt;");
+                            result.Append("&gt;");
                             break;
 
                         case '\'':
-                            result.uz("&apos;");
+                            result.Append("&apos;");
                             break;
 
                         case '"':
-                            result.uz("&quot;");
+                            result.Append("&quot;");
                             break;
 
                         case '&':
-                            result.uz("&amp;");
+                            result.Append("&amp;");
                             break;
 
                         default:
-                            result.uz(current);
+                            result.Append(current);
                             break;
                     }
                 }
             }
 
-            this.c.dj(StringUtil2.Vo(result.M()));
+            this.c.Write(StringUtil2.Vo(result.GetText()));
         }
     }
 
@@ -163,18 +163,18 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         string converted;
         if (text != null)
         {
             converted = CodecOptions.pS(text);
-            this.c.dj(this.awn.o(converted));
+            this.c.Write(this.awn.o(converted));
         }
 
         converted = null;
@@ -185,18 +185,18 @@ internal sealed partial class CodecOptions : IConnectionSettings
         int count;
         ByteBuffer3 received = new ByteBuffer3();
         byte[] chunk = new byte[1000];
-        while ((count = await this.j.uy(chunk)) != -1)
+        while ((count = await this.j.ReadAsync(chunk)) != -1)
         {
             this.Lr();
-            received.C(chunk, 0, count);
+            received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.M());
+        string text = this.awn.Y(received.ToArray());
         string converted;
         if (text != null)
         {
             converted = CodecOptions.pi(text);
-            this.c.dj(this.awn.o(converted));
+            this.c.Write(this.awn.o(converted));
         }
 
         converted = null;
@@ -231,7 +231,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             if (toOutput)
                 this.Lr();
-            if ((value = reader.uA()) < 0)
+            if ((value = reader.ReadByte()) < 0)
                 break;
             // Only the low seven bits of each input byte are used, so a byte at or above 128 is
             // read as its ASCII counterpart.
@@ -239,38 +239,38 @@ internal sealed partial class CodecOptions : IConnectionSettings
             if (!inBase64 && current == markers[0])
             {
                 inBase64 = true;
-                encoded.x();
+                encoded.Reset();
             } else if (inBase64 && current == markers[1])
             {
                 inBase64 = false;
                 // A marker followed at once by the closer, such as "+-" or "&-", stands for the
                 // marker character itself rather than an empty run.
-                if (encoded.H() == 0)
+                if (encoded.GetCount() == 0)
                 {
                     if (toOutput)
-                        this.c.dj(markers[0]);
+                        this.c.WriteLowByte(markers[0]);
                     else
-                        decoded.uz((char)(markers[0] & 0xFF));
+                        decoded.Append((char)(markers[0] & 0xFF));
                 } else
                 {
                     // Base64 pads the run with 61 '=' to a multiple of four. For example, "AGE"
                     // gets one '=' and becomes "AGE=".
-                    while (encoded.H() % 4 != 0)
-                        encoded.S(61);
-                    BufferInputStream source = new BufferInputStream(encoded.M());
-                    units.p();
+                    while (encoded.GetCount() % 4 != 0)
+                        encoded.AppendLowByte(61);
+                    BufferInputStream source = new BufferInputStream(encoded.ToArray());
+                    units.Reset();
                     await this.AA(source, units, false);
-                    byte[] bytes = units.r();
+                    byte[] bytes = units.ToArray();
                     TextBuilder text = new TextBuilder();
                     int index = 0;
                     // The decoded bytes are big-endian UTF-16 units, so each pair makes one char.
                     // With an odd byte count, the last index + 1 is past the end of the array.
                     for (; index < bytes.Length; index += 2)
-                        text.uz((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
+                        text.Append((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
                     if (toOutput)
-                        this.c.dj(StringUtil2.Vo(text.M()));
+                        this.c.Write(StringUtil2.Vo(text.GetText()));
                     else
-                        decoded.uz(text.M());
+                        decoded.Append(text.GetText());
                     source = null;
                     bytes = null;
                     text = null;
@@ -280,21 +280,21 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 if (!inBase64)
                 {
                     if (toOutput)
-                        this.c.dj(current);
+                        this.c.WriteLowByte(current);
                     else
-                        decoded.uz((char)(current & 0xFF));
+                        decoded.Append((char)(current & 0xFF));
                 } else
                 {
                     // The mailbox variant writes 44 ',' in place of 47 '/' inside a run. It is
                     // mapped back before base64 decoding.
                     if (this.gxf && current == 44)
                         current = 47;
-                    encoded.S(current);
+                    encoded.AppendByte(current);
                 }
             }
         }
 
-        result = decoded.M();
+        result = decoded.GetText();
         decoded = null;
         encoded = null;
         markers = null;
@@ -318,20 +318,20 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             chunk = new byte[1000];
             int count;
-            while ((count = await this.j.uy(chunk)) != -1)
+            while ((count = await this.j.ReadAsync(chunk)) != -1)
             {
                 this.Lr();
-                received.C(chunk, 0, count);
+                received.Append(chunk, 0, count);
             }
 
-            text = this.awn.Y(received.M());
+            text = this.awn.Y(received.ToArray());
             toOutput = true;
             chunk = null;
         }
 
         if (text is null)
         {
-            return result.K();
+            return result.ToRawString();
         }
 
         byte[] markers = new byte[] { 43, 45 };
@@ -359,10 +359,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(markers);
+                    this.c.Write(markers);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -380,10 +380,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     {
                         IAuthMethod sink = this.c;
                         byte[] run = await this.EncodeShiftedRun(pending, markers);
-                        sink.dj(run);
+                        sink.Write(run);
                         sink = null;
                         run = null;
-                        this.c.dj(pair[1]);
+                        this.c.WriteLowByte(pair[1]);
                     } else
                     {
                         ByteBuffer3 target = result;
@@ -391,7 +391,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                         target.J(run);
                         target = null;
                         run = null;
-                        result.S(pair[1]);
+                        result.AppendByte(pair[1]);
                     }
                 } else
                 {
@@ -404,10 +404,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(pair[1]);
+                    this.c.WriteLowByte(pair[1]);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -415,7 +415,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     target.J(run);
                     target = null;
                     run = null;
-                    result.S(pair[1]);
+                    result.AppendByte(pair[1]);
                 }
             } else if (pair[1] == ' ' || pair[1] == '\t' || pair[1] == '\r' || pair[1] == '\n')
             {
@@ -423,10 +423,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     IAuthMethod sink = this.c;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    sink.dj(run);
+                    sink.Write(run);
                     sink = null;
                     run = null;
-                    this.c.dj(pair[1]);
+                    this.c.WriteLowByte(pair[1]);
                 } else
                 {
                     ByteBuffer3 target = result;
@@ -434,7 +434,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     target.J(run);
                     target = null;
                     run = null;
-                    result.S(pair[1]);
+                    result.AppendByte(pair[1]);
                 }
             } else
             {
@@ -448,7 +448,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             IAuthMethod sink = this.c;
             byte[] run = await this.EncodeShiftedRun(pending, markers);
-            sink.dj(run);
+            sink.Write(run);
             sink = null;
             run = null;
         } else
@@ -460,7 +460,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             run = null;
         }
 
-        string encodedText = result.K();
+        string encodedText = result.ToRawString();
 
         received = null;
         result = null;
@@ -478,14 +478,14 @@ internal sealed partial class CodecOptions : IConnectionSettings
     /// </summary>
     private async Task<byte[]> EncodeShiftedRun(ByteBuffer3 pending, byte[] markers)
     {
-        if (!(pending is null) && pending.H() > 0)
+        if (!(pending is null) && pending.GetCount() > 0)
         {
-            BufferInputStream source = new BufferInputStream(pending.M());
+            BufferInputStream source = new BufferInputStream(pending.ToArray());
             ByteBuffer3 encoded = new ByteBuffer3();
-            encoded.dj(markers[0]);
+            encoded.AppendByte(markers[0]);
             await this.l(source, encoded, false, false, false);
-            encoded.dj(markers[1]);
-            byte[] bytes = encoded.r();
+            encoded.AppendByte(markers[1]);
+            byte[] bytes = encoded.ToArray();
             if (this.gxf)
             {
                 int index;
@@ -498,7 +498,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 }
             }
 
-            pending.x();
+            pending.Reset();
             return bytes;
         }
 

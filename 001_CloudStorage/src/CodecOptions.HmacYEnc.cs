@@ -17,37 +17,37 @@ namespace CloudStorage
 
             try
             {
-                parts = StringUtil2.x(gwh, "-", true);
+                parts = StringUtil2.Split(gwh, "-", true);
 
-                if (StringUtil2.my("SHA1", parts[0]))
+                if (StringUtil2.EqualsIgnoreCase("SHA1", parts[0]))
                 {
                     algorithm = "HMACSHA1";
                 }
-                else if (StringUtil2.my("MD5", parts[0]))
+                else if (StringUtil2.EqualsIgnoreCase("MD5", parts[0]))
                 {
                     algorithm = "HMACMD5";
                 }
-                else if (StringUtil2.my("RIPEMD160", parts[0]))
+                else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0]))
                 {
                     algorithm = "HMACRIPEMD160";
                 }
-                else if (StringUtil2.my("SHA", parts[0]) && parts.Length == 2)
+                else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2)
                 {
                     lengthIndex = 2;
 
-                    if (StringUtil2.my("224", parts[1]))
+                    if (StringUtil2.EqualsIgnoreCase("224", parts[1]))
                     {
                         algorithm = "HMACSHA224";
                     }
-                    else if (StringUtil2.my("256", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("256", parts[1]))
                     {
                         algorithm = "HMACSHA256";
                     }
-                    else if (StringUtil2.my("384", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("384", parts[1]))
                     {
                         algorithm = "HMACSHA384";
                     }
-                    else if (StringUtil2.my("512", parts[1]))
+                    else if (StringUtil2.EqualsIgnoreCase("512", parts[1]))
                     {
                         algorithm = "HMACSHA512";
                     }
@@ -66,7 +66,7 @@ namespace CloudStorage
                     length = Math.Min(length, Int32.Parse(parts[lengthIndex]) / 8);
                 }
 
-                await c.S(hash, 0, length);
+                await c.WriteAsync(hash, 0, length);
             }
             catch (Exception e)
             {
@@ -94,7 +94,7 @@ namespace CloudStorage
             byte encoded = 0;
             while (count-- > 0)
             {
-                current = j.uA();
+                current = j.ReadByte();
                 Lr();
 
                 if (current == -1)
@@ -124,16 +124,16 @@ namespace CloudStorage
 
                 if (length >= gxc)
                 {
-                    await c.S(line, 0, length);
-                    c.dj(NameComparer.awe);
+                    await c.WriteAsync(line, 0, length);
+                    c.Write(NameComparer.awe);
                     length = 0;
                 }
             }
 
             if (length > 0)
             {
-                await c.S(line, 0, length);
-                c.dj(NameComparer.awe);
+                await c.WriteAsync(line, 0, length);
+                c.Write(NameComparer.awe);
             }
         }
 
@@ -161,26 +161,26 @@ namespace CloudStorage
                     while (done < totalLength)
                     {
                         partCrc = new Crc32();
-                        c.dj(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
+                        c.Write(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
                         partLength = done + gxb > totalLength ? totalLength - done : gxb;
 
-                        c.dj(awn.o(S(done, partLength) + "\r\n"));
+                        c.Write(awn.o(S(done, partLength) + "\r\n"));
 
                         await AO(partLength, partCrc, fileCrc);
 
                         partTrailer = q(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
 
-                        c.dj(awn.o(partTrailer));
+                        c.Write(awn.o(partTrailer));
                         done += partLength;
                         partNumber = partNumber + 1;
                     }
                 }
                 else
                 {
-                    c.dj(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
+                    c.Write(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
                     await AO(totalLength, null, fileCrc);
                     trailer = U(totalLength, fileCrc);
-                    c.dj(awn.o(trailer));
+                    c.Write(awn.o(trailer));
                 }
             }
             catch (Exception e)
@@ -205,7 +205,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    value = j.uA();
+                    value = j.ReadByte();
                     Lr();
                 }
                 catch (IOException e)
@@ -240,7 +240,7 @@ namespace CloudStorage
                     case 1:
                         q(line, "=ybegin ");
                         nameIndex = line.IndexOf(" name=", StringComparison.Ordinal);
-                        gwn = nameIndex == -1 ? "" : StringUtil2.md(line, nameIndex + 6);
+                        gwn = nameIndex == -1 ? "" : StringUtil2.SubstringFrom(line, nameIndex + 6);
                         phase = line.IndexOf(" part=", StringComparison.Ordinal) != -1 ? 2 : 3;
                         break;
 
@@ -302,7 +302,7 @@ namespace CloudStorage
                 {
                     value -= 42;
 
-                    c.dj(value);
+                    c.WriteLowByte(value);
                     partCrc.p(value);
                     if (fileCrc != null)
                     {

@@ -12,61 +12,61 @@ namespace CloudStorage {
 		public override async Task<string> ff(CommandRequest arg) {
 			string result;
 
-			if (arg.H("MaxFileSize")) {
-				if (arg.a()) {
+			if (arg.Matches("MaxFileSize")) {
+				if (arg.IsQuery()) {
 					return this.b().ToString() ?? "";
 				}
-				this.M(arg.K());
-			} else if (arg.H("HMACKey")) {
-				if (arg.a()) {
+				this.M(arg.GetLong());
+			} else if (arg.Matches("HMACKey")) {
+				if (arg.IsQuery()) {
 					return this.o();
 				}
-				this.Y(arg.U());
-			} else if (arg.H("HMACAlgorithm")) {
-				if (arg.a()) {
+				this.Y(arg.GetValue());
+			} else if (arg.Matches("HMACAlgorithm")) {
+				if (arg.IsQuery()) {
 					return this.Z();
 				}
-				this.S(arg.U());
-			} else if (arg.H("Base64LineLength")) {
-				if (arg.a()) {
+				this.S(arg.GetValue());
+			} else if (arg.Matches("Base64LineLength")) {
+				if (arg.IsQuery()) {
 					return this.I().ToString() ?? "";
 				}
-				this.l(arg.J());
-			} else if (arg.H("Base64LineBreak")) {
-				if (arg.a()) {
+				this.l(arg.GetInt());
+			} else if (arg.Matches("Base64LineBreak")) {
+				if (arg.IsQuery()) {
 					return this.LA().ToString() ?? "";
 				}
-				this.pb(arg.T());
-			} else if (arg.H("UseModifiedUTF7")) {
-				if (arg.a()) {
+				this.pb(arg.GetBool());
+			} else if (arg.Matches("UseModifiedUTF7")) {
+				if (arg.IsQuery()) {
 					return this.Ln().ToString() ?? "";
 				}
-				this.o(arg.T());
-			} else if (arg.H("UseExtendedHexBase32")) {
-				if (arg.a()) {
+				this.o(arg.GetBool());
+			} else if (arg.Matches("UseExtendedHexBase32")) {
+				if (arg.IsQuery()) {
 					return this.LL().ToString() ?? "";
 				}
-				this.K(arg.T());
-			} else if (arg.H("RequireBase64Chars")) {
-				if (arg.a()) {
+				this.K(arg.GetBool());
+			} else if (arg.Matches("RequireBase64Chars")) {
+				if (arg.IsQuery()) {
 					return this.Ly().ToString() ?? "";
 				}
-				this.T(arg.T());
-			} else if (arg.H("HandleProgress")) {
-				if (arg.a()) {
+				this.T(arg.GetBool());
+			} else if (arg.Matches("HandleProgress")) {
+				if (arg.IsQuery()) {
 					return this.gwl.ToString() ?? "";
 				}
-				this.gwl = arg.T();
-			} else if (arg.H("URLUnreservedChars")) {
-				if (arg.a()) {
+				this.gwl = arg.GetBool();
+			} else if (arg.Matches("URLUnreservedChars")) {
+				if (arg.IsQuery()) {
 					return this.LX();
 				}
-				this.pj(arg.U());
-			} else if (arg.H("EncodeHash")) {
-				if (arg.a()) {
+				this.pj(arg.GetValue());
+			} else if (arg.Matches("EncodeHash")) {
+				if (arg.IsQuery()) {
 					return this.gxi.ToString() ?? "";
 				}
-				this.gxi = arg.T();
+				this.gxi = arg.GetBool();
 			} else {
 
 				result = await base.ff(arg);
@@ -104,7 +104,7 @@ namespace CloudStorage {
 			Array.Copy(this.O, offset, this.O, 0, count);
 			// Keep the unread tail by moving it to the front, then fill at most 63 - count more
 			// bytes, so tail plus new data never exceeds 63 characters.
-			int readCount = await this.j.M(this.O, count, 63 - count);
+			int readCount = await this.j.ReadBytesAsync(this.O, count, 63 - count);
 			// A result of -1 counts as no new data, so only the kept tail is returned.
 			if (readCount == -1)
 				readCount = 0;
@@ -141,7 +141,7 @@ namespace CloudStorage {
 						step = 1;
 					} else {
 						// Text up to the first space after "begin " is the file mode.
-						this.gwo = StringUtil2.K(text, 0, index);
+						this.gwo = StringUtil2.Substring(text, 0, index);
 						step = 3;
 						length = text.Length - (index + 1);
 						lineBuffer = new TextBuilder();
@@ -154,7 +154,7 @@ namespace CloudStorage {
 						int textLength = text.Length;
 						// Hold back the last character so a "\r\n" split across reads stays
 						// together.
-						lineBuffer.uz(StringUtil2.K(text, 0, textLength - 1));
+						lineBuffer.Append(StringUtil2.Substring(text, 0, textLength - 1));
 						text = await this.K(textLength - 1, 1);
 						// Only the held-back character came back, so the line never ends.
 						if (text.Length == 1)
@@ -166,7 +166,7 @@ namespace CloudStorage {
 						// "\r\n" at 5, so the name is "a.txt".
 						if (text.IndexOf("\r\n", StringComparison.Ordinal) + 1 == index)
 							index--;
-						text = lineBuffer.M() + StringUtil2.K(text, 0, index);
+						text = lineBuffer.GetText() + StringUtil2.Substring(text, 0, index);
 						// When the stored name ends with awg, this line is appended to it instead
 						// of replacing it.
 						if (this.gwn.EndsWith(CharsetHolder.awg, StringComparison.Ordinal))

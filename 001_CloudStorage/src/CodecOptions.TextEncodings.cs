@@ -38,11 +38,11 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = StringUtil2.VY(input.M());
+            string text = StringUtil2.GetString(input.ToArray());
             // holds the decoded text
             TextBuilder decoded = new TextBuilder();
             TextBuilder entity = new TextBuilder();
@@ -54,39 +54,39 @@ namespace CloudStorage {
                 {
                     if (ch == ';') // decode encoded section
                     {
-                        string name = entity.M();
+                        string name = entity.GetText();
                         // decode
                         if (name.StartsWith("#", System.StringComparison.Ordinal)) {
                             // decode number
-                            int codePoint = int.Parse(StringUtil2.md(name, 1));
-                            decoded.uz(CodePointToString(codePoint));
-                        } else if (StringUtil2.my(name, "lt")) {
-                            decoded.uz('<');
-                        } else if (StringUtil2.my(name, "gt")) {
-                            decoded.uz('>');
-                        } else if (StringUtil2.my(name, "apos")) {
-                            decoded.uz('\'');
-                        } else if (StringUtil2.my(name, "quot")) {
-                            decoded.uz('"');
-                        } else if (StringUtil2.my(name, "amp")) {
-                            decoded.uz('&');
-                        } else if (StringUtil2.my(name, "gt")) {
-                            decoded.uz('>');
+                            int codePoint = int.Parse(StringUtil2.SubstringFrom(name, 1));
+                            decoded.Append(CodePointToString(codePoint));
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "lt")) {
+                            decoded.Append('<');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "gt")) {
+                            decoded.Append('>');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "apos")) {
+                            decoded.Append('\'');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "quot")) {
+                            decoded.Append('"');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "amp")) {
+                            decoded.Append('&');
+                        } else if (StringUtil2.EqualsIgnoreCase(name, "gt")) {
+                            decoded.Append('>');
                         }
                         // end decode
                         inEntity = false;
-                        entity.M(0);
+                        entity.SetLength(0);
                     } else { // continue building encoded string
-                        entity.uz(ch);
+                        entity.Append(ch);
                     }
                 } else if (ch == '&') { // start of encoded section
                     inEntity = true;
                 } else { // not start of encoded section
-                    decoded.uz(ch);
+                    decoded.Append(ch);
                 }
             } // an unterminated section is written as it stands
-            if (inEntity) decoded.uz("&" + entity.M());
-            OutputStream.dj(EncodingHelpers.o(decoded.M()));
+            if (inEntity) decoded.Append("&" + entity.GetText());
+            OutputStream.Write(EncodingHelpers.o(decoded.GetText()));
         }
 
         /// <summary>
@@ -104,11 +104,11 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             TextBuilder encoded = new TextBuilder(text.Length);
             for (int i = 0; i < text.Length; i++) {
@@ -116,34 +116,34 @@ namespace CloudStorage {
                 // non-ascii chars will always get encoded
                 if (ch > 127) {
                     if (ch < 256 || !(i < text.Length - 1)) {
-                        encoded.uz("&#" + (int)ch + ";");
+                        encoded.Append("&#" + (int)ch + ";");
                     } else if (i < text.Length - 1) {
                         // test for surrogate pair
                         char next = text[i + 1];
                         if (char.IsSurrogatePair(ch, next)) {
-                            encoded.uz("&#" + ToCodePoint(ch, next) + ";");
+                            encoded.Append("&#" + ToCodePoint(ch, next) + ";");
                             i++;
                         } else {
-                            encoded.uz("&#" + (int)ch + ";");
+                            encoded.Append("&#" + (int)ch + ";");
                         }
                     }
                 } else {
                     // tab, newline and carriage return are written unchanged
                     if (ch == '\t' || ch == '\n' || ch == '\r') {
-                        encoded.uz(ch);
+                        encoded.Append(ch);
                     } else {
                         switch (ch) {
-                            case '<': encoded.uz("&lt;"); break;
-                            case '>': encoded.uz("&gt;"); break;
-                            case '\'': encoded.uz("&apos;"); break;
-                            case '"': encoded.uz("&quot;"); break;
-                            case '&': encoded.uz("&amp;"); break;
-                            default: encoded.uz(ch); break;
+                            case '<': encoded.Append("&lt;"); break;
+                            case '>': encoded.Append("&gt;"); break;
+                            case '\'': encoded.Append("&apos;"); break;
+                            case '"': encoded.Append("&quot;"); break;
+                            case '&': encoded.Append("&amp;"); break;
+                            default: encoded.Append(ch); break;
                         }
                     }
                 }
             }
-            OutputStream.dj(StringUtil2.Vo(encoded.M()));
+            OutputStream.Write(StringUtil2.Vo(encoded.GetText()));
         }
 
         /// <summary>
@@ -186,10 +186,10 @@ namespace CloudStorage {
         private void TranscodeFromUtf8() {
             byte[] chunk = new byte[2048];
             int read;
-            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+            while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
                 byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.K(), chunk, 0, read);
-                OutputStream.f(converted, 0, converted.Length);
+                OutputStream.Write(converted, 0, converted.Length);
             }
         }
 
@@ -199,10 +199,10 @@ namespace CloudStorage {
         private void TranscodeToUtf8() {
             byte[] chunk = new byte[2048];
             int read;
-            while ((read = Source.m(chunk, 0, chunk.Length)) > 0) {
+            while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
                 byte[] converted = System.Text.Encoding.Convert(StringUtil2.K(), System.Text.Encoding.UTF8, chunk, 0, read);
-                OutputStream.f(converted, 0, converted.Length);
+                OutputStream.Write(converted, 0, converted.Length);
             }
         }
 
@@ -213,14 +213,14 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             string encoded = PunycodeEncode(text);
-            OutputStream.dj(EncodingHelpers.o(encoded));
+            OutputStream.Write(EncodingHelpers.o(encoded));
         }
 
         /// <summary>
@@ -245,14 +245,14 @@ namespace CloudStorage {
             ByteBuffer3 input = new ByteBuffer3();
             byte[] chunk = new byte[1000];
             int read;
-            while (!((read = Source.uA(chunk)) == -1)) {
+            while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                 ReportProgress();
-                input.C(chunk, 0, read);
+                input.Append(chunk, 0, read);
             }
-            string text = EncodingHelpers.Y(input.M());
+            string text = EncodingHelpers.Y(input.ToArray());
             if ((object)text == null) return;
             string decoded = PunycodeDecode(text);
-            OutputStream.dj(EncodingHelpers.o(decoded));
+            OutputStream.Write(EncodingHelpers.o(decoded));
         }
 
         /// <summary>
@@ -276,7 +276,7 @@ namespace CloudStorage {
         /// <returns>System.String.</returns>
         /// <exception cref="ApiException">Punycode overflow</exception>
         public static string PunycodeEncode(string input) {
-            if (StringUtil2.VH(input)) return ""; else {
+            if (StringUtil2.IsNullOrEmpty(input)) return ""; else {
                 TextBuffer2 output = new TextBuffer2();
                 // initial code point
                 int codePoint = 128;
@@ -343,7 +343,7 @@ namespace CloudStorage {
         /// <exception cref="ApiException">Invalid input.</exception>
         /// <exception cref="ApiException">Punycode overflow</exception>
         public static string PunycodeDecode(string input) {
-            if (StringUtil2.VH(input)) return ""; else {
+            if (StringUtil2.IsNullOrEmpty(input)) return ""; else {
                 TextBuilder output = new TextBuilder();
                 // initial code point and bias
                 int codePoint = 128;
@@ -357,7 +357,7 @@ namespace CloudStorage {
                 index = 0;
                 for (; index < delimiter; index++) {
                     if (!(input[index] < 128)) throw new ApiException(202, "Invalid input.");
-                    output.uz(input[index]);
+                    output.Append(input[index]);
                 }
                 int inputPos = delimiter > 0 ? delimiter + 1 : 0;
                 index = 0;
@@ -379,14 +379,14 @@ namespace CloudStorage {
                         weight *= 36 - threshold;
                         step += 36;
                     }
-                    bias = PunycodeAdapt(index - oldIndex, output.x() + 1, oldIndex == 0);
-                    if (index / (output.x() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
-                    codePoint += index / (output.x() + 1);
-                    index %= output.x() + 1;
-                    output.W(index, new char[] { (char)codePoint });
+                    bias = PunycodeAdapt(index - oldIndex, output.GetLength() + 1, oldIndex == 0);
+                    if (index / (output.GetLength() + 1) > int.MaxValue - codePoint) throw new ApiException(202, "Punycode overflow");
+                    codePoint += index / (output.GetLength() + 1);
+                    index %= output.GetLength() + 1;
+                    output.Insert(index, new char[] { (char)codePoint });
                     index++;
                 }
-                return output.M();
+                return output.GetText();
             }
         }
 
@@ -451,41 +451,41 @@ namespace CloudStorage {
             // also for modified UTF-7.
             while (true) {
                 if (fromStream) ReportProgress();
-                read = input.uA();
-                if (read < 0) return result.M();
+                read = input.ReadByte();
+                if (read < 0) return result.GetText();
                 byte value = (byte)(read & 0x007f);
                 if (!inBase64 && value == shift[0]) {
                     // start decode session
                     inBase64 = true;
-                    encoded.x();
+                    encoded.Reset();
                 } else if (inBase64 && value == shift[1]) {
                     // end decode session
                     inBase64 = false;
-                    if (encoded.H() == 0) {
+                    if (encoded.GetCount() == 0) {
                         // was + - char 
-                        if (fromStream) OutputStream.dj(shift[0]); else result.uz((char)(shift[0] & 0xff));
+                        if (fromStream) OutputStream.WriteLowByte(shift[0]); else result.Append((char)(shift[0] & 0xff));
                     } else {
                         // try add missing =:s
-                        while (encoded.H() % 4 != 0) {
-                            encoded.S(61);
+                        while (encoded.GetCount() % 4 != 0) {
+                            encoded.AppendLowByte(61);
                         }
-                        ByteArraySource base64Source = new ByteArraySource(encoded.M());
+                        ByteArraySource base64Source = new ByteArraySource(encoded.ToArray());
                         decodedTarget.p();
                         this.DecodeBase64Core(base64Source, decodedTarget, false);
                         byte[] bytes = decodedTarget.r();
                         TextBuilder chars = new TextBuilder();
                         for (int i = 0; i < bytes.Length; i += 2) {
-                            chars.uz((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
+                            chars.Append((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
                         }
-                        if (fromStream) OutputStream.dj(StringUtil2.Vo(chars.M())); else result.uz(chars.M());
+                        if (fromStream) OutputStream.Write(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
                     }
                 } else if (!inBase64) {
                     // normal char                     
-                    if (fromStream) OutputStream.dj(value); else result.uz((char)(value & 0xff));
+                    if (fromStream) OutputStream.WriteLowByte(value); else result.Append((char)(value & 0xff));
                 } else {
                     // decoding session, convert , to /
                     if (isModifiedUtf7 && value == 44) value = 47;
-                    encoded.S(value);
+                    encoded.AppendByte(value);
                 }
             }
         }
@@ -525,14 +525,14 @@ namespace CloudStorage {
             } else { // read all bytes from input stream
                 byte[] chunk = new byte[1000];
                 int read;
-                while (!((read = Source.uA(chunk)) == -1)) {
+                while (!((read = Source.ReadBuffer(chunk)) == -1)) {
                     ReportProgress();
-                    input.C(chunk, 0, read);
+                    input.Append(chunk, 0, read);
                 }
-                text = EncodingHelpers.Y(input.M());
+                text = EncodingHelpers.Y(input.ToArray());
                 fromStream = true;
             }
-            if ((object)text == null) return output.K(); else {
+            if ((object)text == null) return output.ToRawString(); else {
                 // shift-in and shift-out characters
                 byte[] shift = new byte[] { 43, 45 };
                 if (isModifiedUtf7) shift[0] = 38;
@@ -546,8 +546,8 @@ namespace CloudStorage {
                         pending.J(pair);
                     } else if (pair[1] == shift[0]) {
                         if (fromStream) {
-                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
-                            OutputStream.dj(shift);
+                            OutputStream.Write(this.Utf7FlushBits(pending, shift));
+                            OutputStream.Write(shift);
                         } else {
                             output.J(this.Utf7FlushBits(pending, shift));
                             output.J(shift);
@@ -562,22 +562,22 @@ namespace CloudStorage {
                         pair[1] >= 97 && pair[1] <= 122 ||
                         pair[1] == 32 || pair[1] == 9 || pair[1] == 13 || pair[1] == 10)) {
                         if (fromStream) {
-                            OutputStream.dj(this.Utf7FlushBits(pending, shift));
-                            OutputStream.dj(pair[1]);
+                            OutputStream.Write(this.Utf7FlushBits(pending, shift));
+                            OutputStream.WriteLowByte(pair[1]);
                         } else {
                             output.J(this.Utf7FlushBits(pending, shift));
-                            output.S((ushort)(pair[1] & 0xff));
+                            output.AppendLowByte((ushort)(pair[1] & 0xff));
                         }
                     } else {
                         pending.J(pair);
                     }
                 }
                 if (fromStream) {
-                    OutputStream.dj(this.Utf7FlushBits(pending, shift));
+                    OutputStream.Write(this.Utf7FlushBits(pending, shift));
                 } else {
                     output.J(this.Utf7FlushBits(pending, shift));
                 }
-                return output.K();
+                return output.ToRawString();
             }
         }
 
@@ -602,12 +602,12 @@ namespace CloudStorage {
         /// </summary><param name="pending">The buffered bytes.</param><param name="shift">The shift characters.</param>
         /// <returns>System.Byte[].</returns>
         private byte[] Utf7FlushBits(ByteBuffer3 pending, byte[] shift) {
-            if (pending == null || !(pending.H() > 0)) return CharsetHolder.awa; else {
-                ByteArraySource source = new ByteArraySource(pending.M());
+            if (pending == null || !(pending.GetCount() > 0)) return CharsetHolder.awa; else {
+                ByteArraySource source = new ByteArraySource(pending.ToArray());
                 ByteArrayTarget target = new ByteArrayTarget();
-                target.dj(shift[0]);
+                target.WriteLowByte(shift[0]);
                 this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
-                target.dj(shift[1]);
+                target.WriteLowByte(shift[1]);
                 byte[] encoded = target.r();
                 // modified UTF-7 uses ',' in place of '/'
                 if (isModifiedUtf7) {
@@ -615,7 +615,7 @@ namespace CloudStorage {
                         if (encoded[i] == 47) encoded[i] = 44;
                     }
                 }
-                pending.x();
+                pending.Reset();
                 return encoded;
             }
         }
@@ -643,24 +643,24 @@ namespace CloudStorage {
         /// <exception cref="ApiException">The HMAC algorithm is not supported.</exception>
         private void WriteHmac() {
             try {
-                string[] parts = StringUtil2.x(hashName, "-", true);
+                string[] parts = StringUtil2.Split(hashName, "-", true);
                 int lengthIndex = 1;
                 string algorithm = null;
-                if (StringUtil2.my("SHA1", parts[0])) {
+                if (StringUtil2.EqualsIgnoreCase("SHA1", parts[0])) {
                     algorithm = "HMACSHA1";
-                } else if (StringUtil2.my("MD5", parts[0])) {
+                } else if (StringUtil2.EqualsIgnoreCase("MD5", parts[0])) {
                     algorithm = "HMACMD5";
-                } else if (StringUtil2.my("RIPEMD160", parts[0])) {
+                } else if (StringUtil2.EqualsIgnoreCase("RIPEMD160", parts[0])) {
                     algorithm = "HMACRIPEMD160";
-                } else if (StringUtil2.my("SHA", parts[0]) && parts.Length == 2) {
+                } else if (StringUtil2.EqualsIgnoreCase("SHA", parts[0]) && parts.Length == 2) {
                     lengthIndex = 2;
-                    if (StringUtil2.my("224", parts[1])) {
+                    if (StringUtil2.EqualsIgnoreCase("224", parts[1])) {
                         algorithm = "HMACSHA224";
-                    } else if (StringUtil2.my("256", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("256", parts[1])) {
                         algorithm = "HMACSHA256";
-                    } else if (StringUtil2.my("384", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("384", parts[1])) {
                         algorithm = "HMACSHA384";
-                    } else if (StringUtil2.my("512", parts[1])) {
+                    } else if (StringUtil2.EqualsIgnoreCase("512", parts[1])) {
                         algorithm = "HMACSHA512";
                     }
                 }
@@ -673,9 +673,9 @@ namespace CloudStorage {
                 if (parts.Length > lengthIndex) {
                     length = System.Math.Min(length, int.Parse(parts[lengthIndex]) / 8);
                 }
-                OutputStream.f(hash, 0, length);
+                OutputStream.Write(hash, 0, length);
             } catch (System.Exception ex) {
-                throw new ApiException(19, ApiException.b(ex));
+                throw new ApiException(19, ApiException.ErrorMessage(ex));
             }
         }
 
@@ -726,14 +726,14 @@ namespace CloudStorage {
         private string BuildYBeginHeader(int part, int lineSize, long fileSize, string name) {
             TextBuilder header = new TextBuilder("=ybegin");
             if (part > 0) {
-                header.uz(" part=" + part);
+                header.Append(" part=" + part);
             }
-            header.uz(" line=" + lineSize);
-            header.uz(" size=" + fileSize);
+            header.Append(" line=" + lineSize);
+            header.Append(" size=" + fileSize);
             if (name.Length > 0) {
-                header.uz(" name=" + name);
+                header.Append(" name=" + name);
             }
-            return header.M();
+            return header.GetText();
         }
 
         /// <summary>
@@ -777,7 +777,7 @@ namespace CloudStorage {
             byte[] line = new byte[ChunkSize + 1];
             int length = 0;
             while (count > 0) {
-                int value = Source.uA();
+                int value = Source.ReadByte();
                 ReportProgress();
                 // end of input
                 if (value == -1) {
@@ -799,16 +799,16 @@ namespace CloudStorage {
                     line[length++] = encoded;
                 }
                 if (length >= ChunkSize) {
-                    OutputStream.f(line, 0, length);
-                    OutputStream.dj(CharsetHolder.awe);
+                    OutputStream.Write(line, 0, length);
+                    OutputStream.Write(CharsetHolder.awe);
                     length = 0;
                 }
                 count--;
             }
             // write the last, shorter line
             if (length > 0) {
-                OutputStream.f(line, 0, length);
-                OutputStream.dj(CharsetHolder.awe);
+                OutputStream.Write(line, 0, length);
+                OutputStream.Write(CharsetHolder.awe);
             }
         }
 
@@ -843,24 +843,24 @@ namespace CloudStorage {
                     int part = 1;          // part
                     while (done < size) {
                         Crc32 partCrc = new Crc32();
-                        OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(part, ChunkSize, size, fileName) + "\r\n"));
+                        OutputStream.Write(EncodingHelpers.o(this.BuildYBeginHeader(part, ChunkSize, size, fileName) + "\r\n"));
                         long length = done + partSize > size ? size - done : partSize;
-                        OutputStream.dj(EncodingHelpers.o(this.BuildYPartLine(done, length) + "\r\n"));
+                        OutputStream.Write(EncodingHelpers.o(this.BuildYPartLine(done, length) + "\r\n"));
                         WriteEncodedBody(length, partCrc, fullCrc);
                         // count, part crc, full crc
                         string trailer = this.BuildYEndPartTrailer(part, length, partCrc, done + length == size ? fullCrc : null) + "\r\n";
-                        OutputStream.dj(EncodingHelpers.o(trailer));
+                        OutputStream.Write(EncodingHelpers.o(trailer));
                         done += length;
                         part++;
                     }
                 } else {
                     // do non-multipart
                     // write first line
-                    OutputStream.dj(EncodingHelpers.o(this.BuildYBeginHeader(0, ChunkSize, size, fileName) + "\r\n"));
+                    OutputStream.Write(EncodingHelpers.o(this.BuildYBeginHeader(0, ChunkSize, size, fileName) + "\r\n"));
                     // make yenc
                     WriteEncodedBody(size, null, fullCrc);
                     string trailer = this.BuildYEndTrailer(size, fullCrc); // write last line
-                    OutputStream.dj(EncodingHelpers.o(trailer));
+                    OutputStream.Write(EncodingHelpers.o(trailer));
                 }
             } catch (System.Exception ex) {
                 throw new ApiException(ex);
@@ -908,7 +908,7 @@ namespace CloudStorage {
                     if (end == -1) {
                         end = line.Length;
                     }
-                    return (int)StringUtil2.VT(StringUtil2.K(line, start + head.Length, end));
+                    return (int)StringUtil2.VT(StringUtil2.Substring(line, start + head.Length, end));
                 } catch (System.Exception) {
                     throw new ApiException(1, "Protocol error. Trailer line contains an invalid " + head + " value.");
                 }
@@ -939,7 +939,7 @@ namespace CloudStorage {
                 int value = (int)(line[i] == 61 ? line[i = i + 1] - 64u : line[i]);
                 try {
                     value -= 42;
-                    OutputStream.dj(value);
+                    OutputStream.WriteLowByte(value);
                     partCrc.p(value);
                     if (fullCrc != null) {
                         fullCrc.p(value);
@@ -999,7 +999,7 @@ namespace CloudStorage {
             Crc32 fullCrc = (bufferCount == 0 ? null : new Crc32());
             while (true) {
                 try {
-                    value = Source.uA();
+                    value = Source.ReadByte();
                     ReportProgress();
                 } catch (System.IO.IOException ex) {
                     throw new ApiException((System.Exception)ex);
@@ -1020,7 +1020,7 @@ namespace CloudStorage {
                         case 1:
                             this.RequirePrefix(text, "=ybegin ");
                             int nameIndex = text.IndexOf(" name=", System.StringComparison.Ordinal);
-                            fileName = (nameIndex == -1 ? "" : StringUtil2.md(text, nameIndex + 6));
+                            fileName = (nameIndex == -1 ? "" : StringUtil2.SubstringFrom(text, nameIndex + 6));
                             phase = text.IndexOf(" part=", System.StringComparison.Ordinal) != -1 ? 2 : 3;
                             break;
                         case 2:

@@ -27,9 +27,9 @@ namespace CloudStorage {
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				query.Append(query.GetText().IndexOf('?') < 0 ? '?' : '&');
-				query.AppendUrlEncoded(param.x());
+				query.AppendUrlEncoded(param.GetName());
 				query.Append('=');
-				query.AppendUrlEncoded(param.I());
+				query.AppendUrlEncoded(param.GetValue());
 			}
 			return Task.FromResult(0);
 		}
@@ -41,7 +41,7 @@ namespace CloudStorage {
 		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
 		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
 		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
-			chunk.I(tb());
+			chunk.Load(tb());
 			return Task.FromResult(0);
 		}
 		public virtual new string dy() { return base.dy(); }
@@ -114,7 +114,7 @@ namespace CloudStorage {
 			LF(body);
 			await SendWithRetryAsync(method, retry);
 		}
-		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.b(), chunk.r(), true); }
+		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.GetBytes(), chunk.GetLength(), true); }
 
 		// Shared helpers that the clients call.
 		public new void @in(string value) { base.@in(value); }
@@ -122,7 +122,7 @@ namespace CloudStorage {
 		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
 		/// <summary>The number of children of the selected JSON node.</summary>
 		public new int C() { return ResponseJson.Lm(); }
-		public void ClearError() { D(null); }
+		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
 		public Task f(string name, string value, int type) {
 			if (type == 1) RequestJson.Raw(name, value);
@@ -137,15 +137,13 @@ namespace CloudStorage {
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
 		public void GN(string value) { LX(value); }
-		/// <summary>The text of the selected JSON value (ItemSyncClient reads ids and URIs with it).</summary>
-		public string GetResponseText() { return I(); }
 		/// <summary>Writes a JSON string property.</summary>
-		public Task i(string name, string value) {
+		public Task WriteJsonStringAsync(string name, string value) {
 			RequestJson.String(name, value);
 			return Task.FromResult(0);
 		}
 		/// <summary>The value at the selected JSON path.</summary>
-		public string I() { return ResponseJson.GetXText(); }
+		public string GetResponseText() { return ResponseJson.GetXText(); }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
 		public new void ir(string value) { base.ir(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
@@ -166,23 +164,22 @@ namespace CloudStorage {
 			RequestJson.Boolean(name, value);
 			return Task.FromResult(0);
 		}
-		public string ReadStringValue() { return I(); }
+		public string ReadStringValue() { return GetResponseText(); }
 		public void ResetJsonWriter() { RequestJson.Reset(); }
 		public void ResetRequest() { ResetRequestState(); }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool S() { return StringUtil2.my(I(), "true"); }
+		public new bool S() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
 		public void SelectPath(string path) { ResponseJson.cY(path); }
 		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
 		/// <summary>A body is read for every request but HEAD.</summary>
 		public bool ShouldReadBody() { return GetState() != 3; }
 		public Task StartAsync() { return ConnectAsync(); }
-		public void v(string path) { SelectPath(path); }
-		public Task WriteStringPropertyAsync(string name, object value) { return i(name, value == null ? "" : value.ToString()); }
+		public Task WriteStringPropertyAsync(string name, object value) { return WriteJsonStringAsync(name, value == null ? "" : value.ToString()); }
 		/// <summary>The number value at the selected JSON path.</summary>
-		public long Z() {
+		public long GetResponseLong() {
 			long value;
-			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
+			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
 		}
 	}
 
@@ -356,7 +353,7 @@ namespace CloudStorage {
 			long lifetime = client.GetAccessTokenExpiration();
 			if (client.GetAccessToken().Length == 0) return true;
 			if (lifetime <= 0 || obtainedAt == 0) return false;
-			return MonotonicClock.v() >= obtainedAt + lifetime * 900;
+			return MonotonicClock.NowMilliseconds() >= obtainedAt + lifetime * 900;
 		}
 		/// <summary>The token is still valid (ItemSyncClient refreshes when it is not).</summary>
 		public bool I() { return !IsExpired(); }
@@ -368,12 +365,12 @@ namespace CloudStorage {
 		/// <summary>The authorization value (the callers use it where the others call GetAuthorizationValue).</summary>
 		public string M() { return GetAuthorizationValue(); }
 		/// <summary>True when the config request is one of the OAuth settings.</summary>
-		public bool r(CommandRequest request) { return request.n().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
+		public bool r(CommandRequest request) { return request.GetName().StartsWith("OAuth", StringComparison.OrdinalIgnoreCase); }
 		/// <summary>An OAuth setting: the client's own names, the rest handed to the OAuth client without the prefix.</summary>
 		public async Task<string> p(CommandRequest request) {
-			string name = request.n();
-			bool query = request.a();
-			string value = request.U();
+			string name = request.GetName();
+			bool query = request.IsQuery();
+			string value = request.GetValue();
 			switch (name.ToLowerInvariant()) {
 				case "oauthclientid": if (query) return client.GetClientId(); client.SetClientId(value); return "";
 				case "oauthclientsecret": if (query) return client.GetClientSecret(); client.SetClientSecret(value); return "";
@@ -382,11 +379,11 @@ namespace CloudStorage {
 				case "oauthauthorizationscope": if (query) return client.GetAuthorizationScope(); client.SetAuthorizationScope(value); return "";
 				case "oauthreturnurl": if (query) return client.GetReturnUrl(); client.SetReturnUrl(value); return "";
 				case "oauthauthorizationcode": if (query) return client.GetAuthorizationCode(); client.SetAuthorizationCode(value); return "";
-				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.v(); return "";
+				case "oauthaccesstoken": if (query) return client.GetAccessToken(); client.SetAccessToken(value); obtainedAt = MonotonicClock.NowMilliseconds(); return "";
 				case "oauthrefreshtoken": if (query) return client.GetRefreshToken(); client.SetRefreshToken(value); return "";
-				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.J()); return "";
-				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.J()); return "";
-				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.T(); return "";
+				case "oauthgranttype": if (query) return client.GetGrantType().ToString(); client.SetGrantType(request.GetInt()); return "";
+				case "oauthclientprofile": if (query) return client.GetClientProfile().ToString(); client.SetClientProfile(request.GetInt()); return "";
+				case "oauthautomaticrefresh": if (query) return automaticRefresh.ToString(); automaticRefresh = request.GetBool(); return "";
 				case "loglevel": return await client.J(name + (query ? "" : "=" + value));
 			}
 			string inner = name.Substring(5);
@@ -398,7 +395,7 @@ namespace CloudStorage {
 			if (!force && !IsExpired()) return;
 			if (force && client.GetRefreshToken().Length > 0) client.SetAccessToken("");
 			await client.GetAuthorizationAsync();
-			obtainedAt = MonotonicClock.v();
+			obtainedAt = MonotonicClock.NowMilliseconds();
 		}
 		public Task v(bool force) { return RefreshAsync(force); }
 	}

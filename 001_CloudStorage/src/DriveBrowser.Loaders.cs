@@ -34,7 +34,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           // once.
           if(enx.IsEqual("latest"))
           {
-            jR("token", "latest");
+            AddHeader("token", "latest");
             enx.Clear();
           }
           // A stored next link takes precedence over a stored delta link; only with neither is a
@@ -101,11 +101,11 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       // $top is added only to a freshly built request, because a reused continuation link is sent
       // as it is.
       if(!flagA && (eof > 0))
-      { jI("$top", eof); }
+      { AddHeaderInt("$top", eof); }
 
       eox = s = flagA;
 
-      await T(buffer.GetText(), 1, "");
+      await SendCommandAsync(buffer.GetText(), 1, "");
 
       // When iby is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
@@ -121,27 +121,27 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       switch(indexB)
       {
         case 0:
-          flagB = await l("/json/@odata.nextLink");
+          flagB = await TrySelectAsync("/json/@odata.nextLink");
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
-          U((flagB ? ((ClientBase)this).I() : ""));
+          U((flagB ? ((ClientBase)this).GetResponseText() : ""));
 
-          flagC = await l("/json/@odata.deltaLink");
+          flagC = await TrySelectAsync("/json/@odata.deltaLink");
 
-          g((flagC ? ((ClientBase)this).I() : ""));
+          g((flagC ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 1:
-          flagD = await l("/json/@odata.nextLink");
+          flagD = await TrySelectAsync("/json/@odata.nextLink");
 
-          cf((flagD ? ((ClientBase)this).I() : ""));
+          cf((flagD ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 2:
-          flagE = await l("/json/@odata.nextLink");
+          flagE = await TrySelectAsync("/json/@odata.nextLink");
 
-          cU((flagE ? ((ClientBase)this).I() : ""));
+          cU((flagE ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
       }
@@ -159,7 +159,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       SessionInfo item;
 
       requestBuilder = new TextBuffer2();
-      v("/json/value");
+      SelectPath("/json/value");
       count = ((ClientBase)this).C();
       // Elements are addressed with 1-based indexes, from 1 through the count read from
       // /json/value.
@@ -176,34 +176,34 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
     private async Task ItemPropertiesReader(string itemId, SessionInfo target)
     {
-      if(await t(itemId, "/quota/deleted"))
-      { target.x(Z()); }
-      if(await t(itemId, "/description"))
-      { target.I(((ClientBase)this).I()); }
-      if(await t(itemId, "/id"))
-      { target.M(((ClientBase)this).I()); }
-      if(await t(itemId, "/name"))
-      { target.H(((ClientBase)this).I()); }
-      if(await t(itemId, "/owner/user/id"))
-      { target.C(((ClientBase)this).I()); }
-      if(await t(itemId, "/owner/user/displayName"))
-      { target.K(((ClientBase)this).I()); }
+      if(await TrySelectAsync(itemId, "/quota/deleted"))
+      { target.x(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/description"))
+      { target.I(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/id"))
+      { target.M(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/name"))
+      { target.H(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/owner/user/id"))
+      { target.C(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/owner/user/displayName"))
+      { target.K(((ClientBase)this).GetResponseText()); }
       // Group owner values are written to the same fields as user owner values, so when both are
       // present the group values are kept.
-      if(await t(itemId, "/owner/group/id"))
-      { target.C(((ClientBase)this).I()); }
-      if(await t(itemId, "/owner/group/displayName"))
-      { target.K(((ClientBase)this).I()); }
-      if(await t(itemId, "/quota/remaining"))
-      { target.a(Z()); }
-      if(await t(itemId, "/quota/state"))
-      { target.p(cI(((ClientBase)this).I())); }
-      if(await t(itemId, "/quota/total"))
-      { target.T(Z()); }
-      if(await t(itemId, "/driveType"))
-      { target.n(cO(((ClientBase)this).I())); }
-      if(await t(itemId, "/quota/used"))
-      { target.S(Z()); }
+      if(await TrySelectAsync(itemId, "/owner/group/id"))
+      { target.C(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/owner/group/displayName"))
+      { target.K(((ClientBase)this).GetResponseText()); }
+      if(await TrySelectAsync(itemId, "/quota/remaining"))
+      { target.a(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/quota/state"))
+      { target.p(cI(((ClientBase)this).GetResponseText())); }
+      if(await TrySelectAsync(itemId, "/quota/total"))
+      { target.T(GetResponseLong()); }
+      if(await TrySelectAsync(itemId, "/driveType"))
+      { target.n(cO(((ClientBase)this).GetResponseText())); }
+      if(await TrySelectAsync(itemId, "/quota/used"))
+      { target.S(GetResponseLong()); }
     }
 
 
@@ -215,7 +215,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       ItemSink item;
 
       requestBuilder = new TextBuffer2();
-      v("/json/value");
+      SelectPath("/json/value");
       count = ((ClientBase)this).C();
       for(index = 1;index<=count;index++)
       {

@@ -57,7 +57,7 @@ namespace CloudStorage {
 						}
 						else
 						{
-							awaiter = Owner.t(ItemId, FieldPaths[step]).GetAwaiter();
+							awaiter = Owner.TrySelectAsync(ItemId, FieldPaths[step]).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								// The step index is stored as the state, so the continuation
@@ -107,27 +107,27 @@ namespace CloudStorage {
 					case 0:
 						hasChildCount = found;
 						if (hasChildCount)
-							Sink.U(Owner.g());
+							Sink.U(Owner.GetResponseInt());
 						break;
 					case 1:
 						hasCreatedTime = found;
 						if (hasCreatedTime)
-							Sink.b(((ClientBase)Owner).I());
+							Sink.b(((ClientBase)Owner).GetResponseText());
 						break;
 					case 2:
 						hasFolder = found;
 						if (hasFolder)
-							Sink.T(((ClientBase)Owner).I());
+							Sink.T(((ClientBase)Owner).GetResponseText());
 						break;
 					case 3:
 						hasCrc32 = found;
 						if (hasCrc32)
-							Sink.l(((ClientBase)Owner).I());
+							Sink.l(((ClientBase)Owner).GetResponseText());
 						break;
 					case 4:
 						hasCreated = found;
 						if (hasCreated)
-							Sink.r(((ClientBase)Owner).I());
+							Sink.r(((ClientBase)Owner).GetResponseText());
 						// Step 5 writes through this saved reference and then clears it, so step 4
 						// must always run before step 5.
 						sharedItem = Sink;
@@ -140,42 +140,42 @@ namespace CloudStorage {
 					case 6:
 						hasChildren = found;
 						if (hasChildren)
-							Sink.I(((ClientBase)Owner).I());
+							Sink.I(((ClientBase)Owner).GetResponseText());
 						break;
 					case 7:
 						hasDeleted = found;
 						if (hasDeleted)
-							Sink.a(((ClientBase)Owner).I());
+							Sink.a(((ClientBase)Owner).GetResponseText());
 						break;
 					case 8:
 						hasETag = found;
 						if (hasETag)
-							Sink.x(((ClientBase)Owner).I());
+							Sink.x(((ClientBase)Owner).GetResponseText());
 						break;
 					case 9:
 						hasId = found;
 						if (hasId)
-							Sink.H(((ClientBase)Owner).I());
+							Sink.H(((ClientBase)Owner).GetResponseText());
 						break;
 					case 10:
 						hasMimeType = found;
 						if (hasMimeType)
-							Sink.K(((ClientBase)Owner).I());
+							Sink.K(((ClientBase)Owner).GetResponseText());
 						break;
 					case 11:
 						hasLastModified = found;
 						if (hasLastModified)
-							Sink.Y(((ClientBase)Owner).I());
+							Sink.Y(((ClientBase)Owner).GetResponseText());
 						break;
 					case 12:
 						hasDescription = found;
 						if (hasDescription)
-							Sink.J(((ClientBase)Owner).I());
+							Sink.J(((ClientBase)Owner).GetResponseText());
 						break;
 					case 13:
 						hasId2 = found;
 						if (hasId2)
-							Sink.S(((ClientBase)Owner).I());
+							Sink.S(((ClientBase)Owner).GetResponseText());
 						// Clears the combined path before step 14, so an item without a parent
 						// path ends up with an empty value and never keeps one left over from an
 						// earlier item.
@@ -185,7 +185,7 @@ namespace CloudStorage {
 						hasParentPath = found;
 						if (hasParentPath)
 						{
-							pathBuilder.Set(((ClientBase)Owner).I());
+							pathBuilder.Set(((ClientBase)Owner).GetResponseText());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
 							Sink.Z(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
@@ -202,17 +202,17 @@ namespace CloudStorage {
 					case 15:
 						hasParent = found;
 						if (hasParent)
-							Sink.NN(((ClientBase)Owner).I());
+							Sink.NN(((ClientBase)Owner).GetResponseText());
 						break;
 					case 16:
 						hasDrive = found;
 						if (hasDrive)
-							Sink.Nb(((ClientBase)Owner).I());
+							Sink.Nb(((ClientBase)Owner).GetResponseText());
 						break;
 					case 17:
 						hasSize = found;
 						if (hasSize)
-							Sink.Nd(Owner.Z());
+							Sink.Nd(Owner.GetResponseLong());
 						// Step 18 depends on this reference, so step 17 must run first. The
 						// "/file" lookup passes 0 to NT when the key is present and 1 when it is
 						// absent.
@@ -226,7 +226,7 @@ namespace CloudStorage {
 					case 19:
 						hasCreated2 = found;
 						if (hasCreated2)
-							Sink.Nl(((ClientBase)Owner).I());
+							Sink.Nl(((ClientBase)Owner).GetResponseText());
 						break;
 				}
 			}
@@ -314,34 +314,34 @@ namespace CloudStorage {
 					Owner.H("createUploadSession", "", Sink.pd(), requestBuffer);
 				Owner.Ij();
 				((ClientBase)Owner).K();
-				await Owner.dud.Lq();
-				await Owner.dud.W("item");
-				await Owner.dud.Lq();
+				await Owner.JsonBody.BeginObjectAsync();
+				await Owner.JsonBody.WriteNameAsync("item");
+				await Owner.JsonBody.BeginObjectAsync();
 				// Overwrite sessions use the configured conflict behaviour; all other sessions
 				// always send "replace".
-				await Owner.dud.J("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
+				await Owner.JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
 				if (isOverwrite)
 				{
-					await Owner.dud.J("name", Sink.pp(), 2);
+					await Owner.JsonBody.WritePropertyAsync("name", Sink.pp(), 2);
 					// The fileSystemInfo block is written only when at least one of the two
 					// timestamps is set.
 					if (Owner.eoo.Length() > 0 || Owner.eop.Length() > 0)
 					{
-						await Owner.dud.W("fileSystemInfo");
-						await Owner.dud.Lq();
+						await Owner.JsonBody.WriteNameAsync("fileSystemInfo");
+						await Owner.JsonBody.BeginObjectAsync();
 						await ((ClientBase)Owner).f("createdDateTime", Owner.eoo.GetText(), 2);
 						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.eop.GetText(), 2);
-						await Owner.dud.LE();
+						await Owner.JsonBody.EndObjectAsync();
 					}
 				}
-				await Owner.dud.LE();
-				await Owner.dud.LE();
+				await Owner.JsonBody.EndObjectAsync();
+				await Owner.JsonBody.EndObjectAsync();
 				// The header set is swapped only for this one request; the finally block restores
 				// the earlier value even if the request throws.
 				try
 				{
 					Owner.SetOtherHeaders(headerBuffer.GetText());
-					await Owner.T(requestBuffer.GetText(), 2, Owner.dud.r());
+					await Owner.SendCommandAsync(requestBuffer.GetText(), 2, Owner.JsonBody.ToJson());
 				}
 				finally
 				{
@@ -423,10 +423,10 @@ namespace CloudStorage {
 				pathBuilder.Append("/root");
 				// Asks for only the id field, so the reply carries just the value that is read
 				// back into Buffer.
-				Owner.jR("$select", "id");
-				await Owner.T(pathBuilder.GetText(), 1, "");
-				Owner.v("/json/id");
-				Buffer.Set(((ClientBase)Owner).I());
+				Owner.AddHeader("$select", "id");
+				await Owner.SendCommandAsync(pathBuilder.GetText(), 1, "");
+				Owner.SelectPath("/json/id");
+				Buffer.Set(((ClientBase)Owner).GetResponseText());
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)

@@ -87,7 +87,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       remoteIdValue.Clear();
       remotePathValue.Clear();
       resources.Clear();
-      chunkBuffer.l();
+      chunkBuffer.Reset();
       uploadNameValue.Clear();
       contentTypeValue.Clear();
       contentLanguageValue.Clear();
@@ -318,12 +318,12 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public byte[] GetChunkData()
   {
-      return chunkBuffer.b();
+      return chunkBuffer.GetBytes();
   }
   
   public void SetChunkData(byte[] value)
   {
-      chunkBuffer.I(value);
+      chunkBuffer.Load(value);
   }
   
   public string GetUploadName()
@@ -568,10 +568,10 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void ParseUploadResponse()
   {
       TextBuffer2 range = new TextBuffer2();
-      JsonDocument.C("/json/expirationDateTime");
-      expirationValue.Set(JsonDocument.Y());
-      JsonDocument.C("/json/nextExpectedRanges/[1]");
-      range.Set(JsonDocument.Y());
+      JsonDocument.SelectPath("/json/expirationDateTime");
+      expirationValue.Set(JsonDocument.GetText());
+      JsonDocument.SelectPath("/json/nextExpectedRanges/[1]");
+      range.Set(JsonDocument.GetText());
       int dash = range.IndexOf('-');
       // The dash must follow at least one digit. A missing dash, or a range starting with '-',
       // fails with 600.
@@ -636,7 +636,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       for (int i = 0; i < customQueryOptions.Count; i++)
       {
           QueryParam option = (QueryParam)customQueryOptions[i];
-          AddHeader(option.x(), option.I());
+          AddHeader(option.GetName(), option.GetValue());
       }
       int queryStart = url.IndexOf('?');
       if (queryStart > -1)
@@ -646,9 +646,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
           url.KeepRange(0, queryStart);
           TextBuffer2 name = new TextBuffer2();
           TextBuffer2 value = new TextBuffer2();
-          for (int index = 0; index < pairs.U(); index++)
+          for (int index = 0; index < pairs.Count(); index++)
           {
-              name.Set(pairs.U(index));
+              name.Set(pairs.Get(index));
               int separator = name.IndexOf('=');
               // A pair with no '=' or with '=' as its last character gets an empty value. A pair
               // that starts with '=' and has a value after it is dropped.
@@ -681,9 +681,9 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       {
           QueryParam param = (QueryParam)AdditionalHeaders[i];
           url.Append(i > 0 ? '&' : '?');
-          url.AppendUrlEncoded(param.x());
+          url.AppendUrlEncoded(param.GetName());
           url.Append('=');
-          url.AppendUrlEncoded(param.I());
+          url.AppendUrlEncoded(param.GetValue());
       }
   }
   

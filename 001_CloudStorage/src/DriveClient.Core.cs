@@ -105,21 +105,21 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "docx") == 0) {
+                    if (CompareNamesExact(format.GetText(), "docx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.wordprocessingml.document");
-                    } else if (p(format.GetText(), "epub") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "epub") == 0) {
                         mimeType.Set("application/epub+zip");
-                    } else if (p(format.GetText(), "htm") == 0 || p(format.GetText(), "html") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "htm") == 0 || CompareNamesExact(format.GetText(), "html") == 0) {
                         mimeType.Set("text/html");
-                    } else if (p(format.GetText(), "odt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "odt") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.text");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "rtf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "rtf") == 0) {
                         mimeType.Set("application/rtf");
-                    } else if (p(format.GetText(), "txt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "txt") == 0) {
                         mimeType.Set("text/plain");
-                    } else if (p(format.GetText(), "zip") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "zip") == 0) {
                         mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for DocsExportFormat setting.");
@@ -135,13 +135,13 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "jpg") == 0 || p(format.GetText(), "jpeg") == 0) {
+                    if (CompareNamesExact(format.GetText(), "jpg") == 0 || CompareNamesExact(format.GetText(), "jpeg") == 0) {
                         mimeType.Set("image/jpeg");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "png") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "png") == 0) {
                         mimeType.Set("image/png");
-                    } else if (p(format.GetText(), "svg") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "svg") == 0) {
                         mimeType.Set("");
                     } else {
                         throw new ApiException(202, "Invalid value set for DrawingsExportFormat setting.");
@@ -163,17 +163,17 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "csv") == 0) {
+                    if (CompareNamesExact(format.GetText(), "csv") == 0) {
                         mimeType.Set("text/csv");
-                    } else if (p(format.GetText(), "ods") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "ods") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.spreadsheet");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "tsv") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "tsv") == 0) {
                         mimeType.Set("text/tab-separated-values");
-                    } else if (p(format.GetText(), "xlsx") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "xlsx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.spreadsheetml.sheet");
-                    } else if (p(format.GetText(), "zip") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "zip") == 0) {
                         mimeType.Set("application/zip");
                     } else {
                         throw new ApiException(202, "Invalid value set for SheetsExportFormat setting.");
@@ -189,13 +189,13 @@ namespace CloudStorage {
                     mimeType.Set(format.SubstringFrom(comma + 1));
                     format.KeepRange(0, comma);
                 } else {
-                    if (p(format.GetText(), "odp") == 0) {
+                    if (CompareNamesExact(format.GetText(), "odp") == 0) {
                         mimeType.Set("application/vnd.oasis.opendocument.presentation");
-                    } else if (p(format.GetText(), "pdf") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pdf") == 0) {
                         mimeType.Set("application/pdf");
-                    } else if (p(format.GetText(), "pptx") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "pptx") == 0) {
                         mimeType.Set("application/vnd.openxmlformats-officedocument.presentationml.presentation");
-                    } else if (p(format.GetText(), "txt") == 0) {
+                    } else if (CompareNamesExact(format.GetText(), "txt") == 0) {
                         mimeType.Set("text/plain");
                     } else {
                         throw new ApiException(202, "Invalid value set for SlidesExportFormat setting.");
@@ -243,12 +243,12 @@ namespace CloudStorage {
             QueryParam param;
             while (!(index < 0)) {
                 param = (QueryParam)icp[index];
-                if (CompareNames(param.x(), "q") == 0) {
+                if (CompareNames(param.GetName(), "q") == 0) {
                     if (query.Length() > 0) {
                         query.Append(" and ");
                     }
                     query.Append('(');
-                    query.Append(param.I());
+                    query.Append(param.GetValue());
                     query.Append(')');
                     icp.a(index);
                 }
@@ -262,24 +262,24 @@ namespace CloudStorage {
             int extraIndex = 0;
             while (extraIndex < queryParameters.Count) {
                 QueryParam extra = (QueryParam)queryParameters[extraIndex];
-                bool isQuery = CompareNames(extra.x(), "q") == 0;
+                bool isQuery = CompareNames(extra.GetName(), "q") == 0;
                 if (isQuery && !(queryIndex < 0)) {
-                    if (this.GetLength(extra.I()) > 0) {
+                    if (this.GetLength(extra.GetValue()) > 0) {
                         QueryParam existing = (QueryParam)icp[queryIndex];
                         TextBuffer2 combined;
                         combined = new TextBuffer2();
                         combined.Append('(');
-                        combined.Append(existing.I());
+                        combined.Append(existing.GetValue());
                         combined.Append(") and (");
-                        combined.Append(extra.I());
+                        combined.Append(extra.GetValue());
                         combined.Append(')');
-                        existing.e(combined.GetText());
+                        existing.SetValue(combined.GetText());
                     }
                 } else {
                     if (isQuery) {
                         queryIndex = icp.Count;
                     }
-                    SetQueryParameter(extra.x(), extra.I());
+                    SetQueryParameter(extra.GetName(), extra.GetValue());
                 }
                 extraIndex++;
             }
@@ -306,8 +306,8 @@ namespace CloudStorage {
                 pair = new TextBuffer2();
                 TextBuffer2 value;
                 value = new TextBuffer2();
-                for (int pairIndex = 0; pairIndex < pairs.U(); pairIndex++) {
-                    pair.Set(pairs.U(pairIndex));
+                for (int pairIndex = 0; pairIndex < pairs.Count(); pairIndex++) {
+                    pair.Set(pairs.Get(pairIndex));
                     int equals = pair.IndexOf('=');
                     if (equals < 0 || !(equals < pair.Length() - 1)) {
                         value.Clear();
@@ -324,9 +324,9 @@ namespace CloudStorage {
             while (paramIndex < icp.Count) {
                 QueryParam param = (QueryParam)icp[paramIndex];
                 url.Append(paramIndex > 0 ? '&' : '?');
-                url.AppendUrlEncoded(param.x());
+                url.AppendUrlEncoded(param.GetName());
                 url.Append('=');
-                url.AppendUrlEncoded(param.I());
+                url.AppendUrlEncoded(param.GetValue());
                 paramIndex++;
             }
         }
@@ -432,7 +432,7 @@ namespace CloudStorage {
                     } else if (Client.credentials == null ? false : Client.credentials.r(Request)) {
                         state = 0;
                         awaiter = Client.credentials.p(Request).GetAwaiter();
-                    } else if (Request.H("LogLevel") && !Request.a()) {
+                    } else if (Request.Matches("LogLevel") && !Request.IsQuery()) {
                         state = 2;
                         awaiter = Client.credentials.p(Request).GetAwaiter();
                     } else {
@@ -467,114 +467,114 @@ namespace CloudStorage {
                 DriveClient client = Client;
                 CommandRequest request = Request;
                 result = "";
-                if (request.H("ClientCreatedTime")) {
-                    if (request.a()) result = client.createdTimeFormat.GetText(); else client.createdTimeFormat.Set(request.U());
+                if (request.Matches("ClientCreatedTime")) {
+                    if (request.IsQuery()) result = client.createdTimeFormat.GetText(); else client.createdTimeFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("ClientModifiedTime")) {
-                    if (request.a()) result = client.modifiedTimeFormat.GetText(); else client.modifiedTimeFormat.Set(request.U());
+                if (request.Matches("ClientModifiedTime")) {
+                    if (request.IsQuery()) result = client.modifiedTimeFormat.GetText(); else client.modifiedTimeFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("DocsExportFormat")) {
-                    if (request.a()) result = client.docsExportFormat.GetText(); else client.docsExportFormat.Set(request.U());
+                if (request.Matches("DocsExportFormat")) {
+                    if (request.IsQuery()) result = client.docsExportFormat.GetText(); else client.docsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("DrawingsExportFormat")) {
-                    if (request.a()) result = client.drawingsExportFormat.GetText(); else client.drawingsExportFormat.Set(request.U());
+                if (request.Matches("DrawingsExportFormat")) {
+                    if (request.IsQuery()) result = client.drawingsExportFormat.GetText(); else client.drawingsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("HostName")) {
-                    if (request.a()) result = client.baseUrl.GetText(); else client.baseUrl.Set(request.U());
+                if (request.Matches("HostName")) {
+                    if (request.IsQuery()) result = client.baseUrl.GetText(); else client.baseUrl.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("IconLink") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("IconLink") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     result = ((UploadRequest)client.ecu[index]).GetBody();
                     return true;
                 }
-                if (request.H("IncludeFolderProperties")) {
-                    if (request.a()) result = client.includeFolderProperties ? "True" : "False"; else client.includeFolderProperties = request.T();
+                if (request.Matches("IncludeFolderProperties")) {
+                    if (request.IsQuery()) result = client.includeFolderProperties ? "True" : "False"; else client.includeFolderProperties = request.GetBool();
                     return true;
                 }
-                if (request.H("IncludeItemsFromAllDrives")) {
-                    if (request.a()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.T();
+                if (request.Matches("IncludeItemsFromAllDrives")) {
+                    if (request.IsQuery()) result = client.useDefaultScope ? "True" : "False"; else client.useDefaultScope = request.GetBool();
                     return true;
                 }
-                if (request.H("ListResourcesMode")) {
-                    if (request.a()) result = client.GetListResourcesMode().ToString(); else client.SetListResourcesMode(request.J());
+                if (request.Matches("ListResourcesMode")) {
+                    if (request.IsQuery()) result = client.GetListResourcesMode().ToString(); else client.SetListResourcesMode(request.GetInt());
                     return true;
                 }
-                if (request.H("ListResourcesScope")) {
-                    if (request.a()) result = client.GetListResourcesScope().ToString(); else client.SetListResourcesScope(request.J());
+                if (request.Matches("ListResourcesScope")) {
+                    if (request.IsQuery()) result = client.GetListResourcesScope().ToString(); else client.SetListResourcesScope(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxPermissionResults")) {
-                    if (request.a()) result = client.GetMaxPermissionResults().ToString(); else client.SetMaxPermissionResults(request.J());
+                if (request.Matches("MaxPermissionResults")) {
+                    if (request.IsQuery()) result = client.GetMaxPermissionResults().ToString(); else client.SetMaxPermissionResults(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxResults")) {
-                    if (request.a()) result = client.GetMaxResults().ToString(); else client.SetMaxResults(request.J());
+                if (request.Matches("MaxResults")) {
+                    if (request.IsQuery()) result = client.GetMaxResults().ToString(); else client.SetMaxResults(request.GetInt());
                     return true;
                 }
-                if (request.H("MaxSharedDriveResults")) {
-                    if (request.a()) result = client.GetMaxSharedDriveResults().ToString(); else client.SetMaxSharedDriveResults(request.J());
+                if (request.Matches("MaxSharedDriveResults")) {
+                    if (request.IsQuery()) result = client.GetMaxSharedDriveResults().ToString(); else client.SetMaxSharedDriveResults(request.GetInt());
                     return true;
                 }
-                if (request.H("NormalizedFileName") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("NormalizedFileName") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     TextBuffer2 name = new TextBuffer2();
                     client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
                     result = name.GetText();
                     return true;
                 }
-                if (request.H("ResourceKey") && request.a()) {
-                    int index = request.H();
+                if (request.Matches("ResourceKey") && request.IsQuery()) {
+                    int index = request.GetIndex();
                     if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
                     result = ((UploadRequest)client.ecu[index]).GetTag();
                     return true;
                 }
-                if (request.H("SearchIncomplete") && request.a()) {
+                if (request.Matches("SearchIncomplete") && request.IsQuery()) {
                     result = client.isFolderOnly.ToString();
                     return true;
                 }
-                if (request.H("SharedDriveId")) {
-                    if (request.a()) result = client.GetMimeType(); else client.SetMimeType(request.U());
+                if (request.Matches("SharedDriveId")) {
+                    if (request.IsQuery()) result = client.GetMimeType(); else client.SetMimeType(request.GetValue());
                     return true;
                 }
-                if (request.H("SheetsExportFormat")) {
-                    if (request.a()) result = client.sheetsExportFormat.GetText(); else client.sheetsExportFormat.Set(request.U());
+                if (request.Matches("SheetsExportFormat")) {
+                    if (request.IsQuery()) result = client.sheetsExportFormat.GetText(); else client.sheetsExportFormat.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("SlidesExportFormat")) {
-                    if (request.a()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.U());
+                if (request.Matches("SlidesExportFormat")) {
+                    if (request.IsQuery()) result = client.presentationExtension.GetText(); else client.presentationExtension.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("TransferOwnership")) {
-                    if (request.a()) result = client.includeTrashed ? "True" : "False"; else client.includeTrashed = request.T();
+                if (request.Matches("TransferOwnership")) {
+                    if (request.IsQuery()) result = client.includeTrashed ? "True" : "False"; else client.includeTrashed = request.GetBool();
                     return true;
                 }
-                if (request.H("UseDomainAdminAccess")) {
-                    if (request.a()) result = client.isDownloadEnabled ? "True" : "False"; else client.isDownloadEnabled = request.T();
+                if (request.Matches("UseDomainAdminAccess")) {
+                    if (request.IsQuery()) result = client.isDownloadEnabled ? "True" : "False"; else client.isDownloadEnabled = request.GetBool();
                     return true;
                 }
-                if (request.H("IncludeAllFields")) {
-                    if (request.a()) {
+                if (request.Matches("IncludeAllFields")) {
+                    if (request.IsQuery()) {
                         result = client.defaultFieldsMode.EqualsIgnoreCase("*") ? "True" : "False";
-                    } else if (request.T()) {
+                    } else if (request.GetBool()) {
                         client.defaultFieldsMode.Set("*");
                     } else {
                         client.defaultFieldsMode.Set("default");
                     }
                     return true;
                 }
-                if (request.H("RequestedFields")) {
-                    if (request.a()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.U());
+                if (request.Matches("RequestedFields")) {
+                    if (request.IsQuery()) result = client.defaultFieldsMode.GetText(); else client.defaultFieldsMode.Set(request.GetValue());
                     return true;
                 }
-                if (request.H("RevisionId")) {
-                    if (request.a()) result = client.revisionFilter.GetText(); else client.revisionFilter.Set(request.U());
+                if (request.Matches("RevisionId")) {
+                    if (request.IsQuery()) result = client.revisionFilter.GetText(); else client.revisionFilter.Set(request.GetValue());
                     return true;
                 }
                 return false;
@@ -679,8 +679,8 @@ namespace CloudStorage {
                         State = state = -1;
                     }
                     awaiter.GetResult();
-                    ((ClientBase)Client).v("/json/id");
-                    result = ((ClientBase)Client).I();
+                    ((ClientBase)Client).SelectPath("/json/id");
+                    result = ((ClientBase)Client).GetResponseText();
                 } catch (System.Exception ex) {
                     State = -2;
                     permission = null;

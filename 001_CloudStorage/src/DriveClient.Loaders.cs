@@ -44,13 +44,13 @@ namespace CloudStorage
 
 			// A response carries either nextPageToken (more pages follow) or newStartPageToken
 			// (last page); the two branches store whichever came back.
-			if (await l("/json/nextPageToken"))
+			if (await TrySelectAsync("/json/nextPageToken"))
 			{
-				g(I());
+				g(GetResponseText());
 			}
-			else if (await l("/json/newStartPageToken"))
+			else if (await TrySelectAsync("/json/newStartPageToken"))
 			{
-				SendRequest(I());
+				SendRequest(GetResponseText());
 			}
 		}
 
@@ -63,37 +63,37 @@ namespace CloudStorage
 			// Each value below is set only if present in the response, so missing properties keep
 			// whatever this call leaves.
 			ecq.K();
-			if (await l("/json/canCreateDrives"))
+			if (await TrySelectAsync("/json/canCreateDrives"))
 			{
 				ecq.p(v());
 			}
-			if (await l("/json/storageQuota/usageInDrive"))
+			if (await TrySelectAsync("/json/storageQuota/usageInDrive"))
 			{
-				ecq.v(Z());
+				ecq.v(GetResponseLong());
 			}
-			if (await l("/json/user/emailAddress"))
+			if (await TrySelectAsync("/json/user/emailAddress"))
 			{
-				ecq.a(I());
+				ecq.a(GetResponseText());
 			}
-			if (await l("/json/user/displayName"))
+			if (await TrySelectAsync("/json/user/displayName"))
 			{
-				ecq.q(I());
+				ecq.q(GetResponseText());
 			}
-			if (await l("/json/user/permissionId"))
+			if (await TrySelectAsync("/json/user/permissionId"))
 			{
-				ecq.l(I());
+				ecq.l(GetResponseText());
 			}
-			if (await l("/json/storageQuota/limit"))
+			if (await TrySelectAsync("/json/storageQuota/limit"))
 			{
-				ecq.D(Z());
+				ecq.D(GetResponseLong());
 			}
-			if (await l("/json/storageQuota/usage"))
+			if (await TrySelectAsync("/json/storageQuota/usage"))
 			{
-				ecq.U(Z());
+				ecq.U(GetResponseLong());
 			}
-			if (await l("/json/storageQuota/usageInDriveTrash"))
+			if (await TrySelectAsync("/json/storageQuota/usageInDriveTrash"))
 			{
-				ecq.o(Z());
+				ecq.o(GetResponseLong());
 			}
 		}
 
@@ -109,7 +109,7 @@ namespace CloudStorage
 				ObjectList2 files = new ObjectList2();
 				// Files are fetched one request per id, in input order, and are published only
 				// after all succeed, so a failure leaves ecu untouched.
-				for (int folderIndex = 0; folderIndex < folderIdList.U(); folderIndex++)
+				for (int folderIndex = 0; folderIndex < folderIdList.Count(); folderIndex++)
 				{
 					UploadRequest currentFile = new UploadRequest();
 					TextBuffer2 fieldsBuilder = new TextBuffer2();
@@ -121,7 +121,7 @@ namespace CloudStorage
 					{
 						fieldsBuilder.Set(edt.GetText());
 					}
-					await FetchFileMetadata(folderIdList.U(folderIndex), fieldsBuilder.GetText(), currentFile);
+					await FetchFileMetadata(folderIdList.Get(folderIndex), fieldsBuilder.GetText(), currentFile);
 					files.Add(currentFile);
 				}
 
@@ -219,17 +219,17 @@ namespace CloudStorage
 			Q = new StringList2();
 			AddFieldsQuery(folderIds, ",", Q);
 			// An empty or separator-only id list is rejected before any request is built.
-			if (Q.U() == 0) throw new ApiException(604, "Must supply at least one folder Id when calling this method.");
+			if (Q.Count() == 0) throw new ApiException(604, "Must supply at least one folder Id when calling this method.");
 			A = new TextBuffer2();
 			// Two ids give: 'a' in parents or 'b' in parents.
-			for (G = 0; G < Q.U(); G++)
+			for (G = 0; G < Q.Count(); G++)
 			{
 				if (G > 0)
 				{
 					A.Append(" or ");
 				}
 				A.Append('\'');
-				A.Append(Q.U(G));
+				A.Append(Q.Get(G));
 				A.Append("' in parents");
 			}
 			U(icp, "q", A.GetText(), true);
@@ -296,8 +296,8 @@ namespace CloudStorage
 			await SendRequest(changesServiceURL.GetText(), 1, "");
 
 			// Unlike the list call, the token is read without checking it is present.
-			base.v("/json/startPageToken");
-			SendRequest(I());
+			base.SelectPath("/json/startPageToken");
+			SendRequest(GetResponseText());
 		}
 	}
 }

@@ -105,8 +105,8 @@ namespace CloudStorage {
 				c.RequireName(een, "Must specify a folder name when calling this method.");
 				c.K();
 				c.RequestJson.StartObject(null);
-				await c.i("name", een);
-				await c.i("mimeType", "application/vnd.google-apps.folder");
+				await c.WriteJsonStringAsync("name", een);
+				await c.WriteJsonStringAsync("mimeType", "application/vnd.google-apps.folder");
 				if (c.GetLength(f) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, f);
@@ -163,7 +163,7 @@ namespace CloudStorage {
 				c.RequireName(eep, "Must specify a shared drive name when calling this method.");
 				c.K();
 				c.RequestJson.StartObject(null);
-				await c.i("name", eep);
+				await c.WriteJsonStringAsync("name", eep);
 				c.RequestJson.EndObject();
 				c.SetQueryParameter("requestId", c.GetLength(S) > 0 ? S : Guid.NewGuid().ToString());
 				c.SetQueryParameter("fields", "id");
@@ -1262,8 +1262,8 @@ namespace CloudStorage {
 				switch (Source.GetLevel()) {
 					case 1:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.GetText());
-						await c.i("type", type.GetText());
+						await c.WriteJsonStringAsync("role", role.GetText());
+						await c.WriteJsonStringAsync("type", type.GetText());
 						if (type.EqualsIgnoreCase("domain")) await c.f("domain", Source.GetCaption(), 2);
 						else await c.f("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
@@ -1271,7 +1271,7 @@ namespace CloudStorage {
 						break;
 					case 2:
 						c.RequestJson.StartObject(null);
-						await c.i("role", role.GetText());
+						await c.WriteJsonStringAsync("role", role.GetText());
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path + "/" + Uri.EscapeDataString(Source.GetNotes()), 7, c.RequestJson.GetOutput());
 						break;
@@ -1332,7 +1332,7 @@ namespace CloudStorage {
 					StringList2 parents = new StringList2();
 					c.AddFieldsQuery(FileName, ",", parents);
 					c.RequestJson.StartArray("parents");
-					for (int index = 0; index < parents.U(); index++) c.RequestJson.String(null, parents.U(index));
+					for (int index = 0; index < parents.Count(); index++) c.RequestJson.String(null, parents.Get(index));
 					c.RequestJson.EndArray();
 				}
 				c.RequestJson.EndObject();
@@ -1681,7 +1681,7 @@ namespace CloudStorage {
 				DriveClient c = client;
 				string path = "/json/changes";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
 					await c.ApplyFileInfoAsync(path + "/[" + index + "]", change);
@@ -1779,7 +1779,7 @@ namespace CloudStorage {
 				DriveClient c = client;
 				string path = "/json/permissions";
 				if (!c.ResponseJson.cU(path)) return;
-				c.v(path);
+				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);

@@ -83,7 +83,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     remoteId.Clear();
     remotePath.Clear();
     resources.Clear();
-    uploadBuffer.q();
+    uploadBuffer.Clear();
     parentId.Clear();
     resumeUrl.Clear();
     searchLink.Clear();
@@ -251,11 +251,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public byte[] GetUploadBuffer() {
-    return this.uploadBuffer.v();
+    return this.uploadBuffer.ToArray();
   }
 
   public void SetUploadBuffer(byte[] data) {
-    this.uploadBuffer.C(data);
+    this.uploadBuffer.Set(data);
   }
 
   public string GetParentId() {
@@ -297,85 +297,85 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   protected internal override string GetOrSetProperty(ConfigLine setting) {
 
-    if (setting.l("ClientCreatedTime")) {
-      if (setting.p()) return this.clientCreatedTime.GetText();
-      this.clientCreatedTime.Set(setting.e());
-    } else if (setting.l("ClientModifiedTime")) {
-      if (setting.p()) return this.clientModifiedTime.GetText();
-      this.clientModifiedTime.Set(setting.e());
-    } else if (setting.l("CopyStatusUrl")) {
-      if (setting.p()) return this.copyStatusUrl.GetText();
-      this.copyStatusUrl.Set(setting.e());
-    } else if (setting.l("CopyToDrive")) {
-      if (setting.p()) return this.copyToDrive.GetText();
-      this.copyToDrive.Set(setting.e());
-    } else if (setting.l("CreateLinkScope")) {
-      if (setting.p()) return GetCreateLinkScope();
-      SetCreateLinkScope(setting.e());
-    } else if (setting.l("Endpoint")) {
-      if (setting.p()) return ResetHeaderWriter();
-      SetEndpoint(setting.e());
-    } else if (setting.l("GroupId")) {
-      if (setting.p()) return this.groupId.GetText();
-      this.groupId.Set(setting.e());
-    } else if (setting.l("ListDrivesScope")) {
-      if (setting.p()) return GetListDrivesScope().ToString() ?? "";
-      SetListDrivesScope(setting.W());
-    } else if (setting.l("ListSharedResources")) {
-      if (setting.p()) return this.listSharedResources ? "True" : "False";
-      this.listSharedResources = setting.g();
-    } else if (setting.l("MaxResults")) {
-      if (setting.p()) return GetMaxResults().ToString() ?? "";
-      SetMaxResults(setting.W());
-    } else if (setting.l("RelativePath")) {
-      if (setting.p()) return this.relativePath.GetText();
-      this.relativePath.Set(setting.e());
-    } else if (setting.l("RenameIfExists")) {
-      if (setting.p()) return IsRenameIfExists() ? "True" : "False";
-      SetRenameIfExists(setting.g());
-    } else if (setting.l("ResourceClientCreatedTime") && setting.p()) {
+    if (setting.Is("ClientCreatedTime")) {
+      if (setting.IsGet()) return this.clientCreatedTime.GetText();
+      this.clientCreatedTime.Set(setting.GetValue());
+    } else if (setting.Is("ClientModifiedTime")) {
+      if (setting.IsGet()) return this.clientModifiedTime.GetText();
+      this.clientModifiedTime.Set(setting.GetValue());
+    } else if (setting.Is("CopyStatusUrl")) {
+      if (setting.IsGet()) return this.copyStatusUrl.GetText();
+      this.copyStatusUrl.Set(setting.GetValue());
+    } else if (setting.Is("CopyToDrive")) {
+      if (setting.IsGet()) return this.copyToDrive.GetText();
+      this.copyToDrive.Set(setting.GetValue());
+    } else if (setting.Is("CreateLinkScope")) {
+      if (setting.IsGet()) return GetCreateLinkScope();
+      SetCreateLinkScope(setting.GetValue());
+    } else if (setting.Is("Endpoint")) {
+      if (setting.IsGet()) return ResetHeaderWriter();
+      SetEndpoint(setting.GetValue());
+    } else if (setting.Is("GroupId")) {
+      if (setting.IsGet()) return this.groupId.GetText();
+      this.groupId.Set(setting.GetValue());
+    } else if (setting.Is("ListDrivesScope")) {
+      if (setting.IsGet()) return GetListDrivesScope().ToString() ?? "";
+      SetListDrivesScope(setting.IntValue());
+    } else if (setting.Is("ListSharedResources")) {
+      if (setting.IsGet()) return this.listSharedResources ? "True" : "False";
+      this.listSharedResources = setting.BoolValue();
+    } else if (setting.Is("MaxResults")) {
+      if (setting.IsGet()) return GetMaxResults().ToString() ?? "";
+      SetMaxResults(setting.IntValue());
+    } else if (setting.Is("RelativePath")) {
+      if (setting.IsGet()) return this.relativePath.GetText();
+      this.relativePath.Set(setting.GetValue());
+    } else if (setting.Is("RenameIfExists")) {
+      if (setting.IsGet()) return IsRenameIfExists() ? "True" : "False";
+      SetRenameIfExists(setting.BoolValue());
+    } else if (setting.Is("ResourceClientCreatedTime") && setting.IsGet()) {
       {
-        int index = setting.v();
+        int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
         return GetResourceAt(index).a();
       }
-    } else if (setting.l("ResourceClientModifiedTime") && setting.p()) {
+    } else if (setting.Is("ResourceClientModifiedTime") && setting.IsGet()) {
       {
-        int index = setting.v();
+        int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
         return GetResourceAt(index).q();
       }
-    } else if (setting.l("SiteId")) {
-      if (setting.p()) return this.siteId.GetText();
-      this.siteId.Set(setting.e());
-    } else if (setting.l("SubSites") && setting.p()) {
+    } else if (setting.Is("SiteId")) {
+      if (setting.IsGet()) return this.siteId.GetText();
+      this.siteId.Set(setting.GetValue());
+    } else if (setting.Is("SubSites") && setting.IsGet()) {
       {
         TextBuffer subSites = new TextBuffer();
         ListSubSites(subSites);
         return subSites.GetText();
       }
-    } else if (setting.l("UploadExpDate")) {
-      if (setting.p()) return this.uploadExpDate.GetText();
-      this.uploadExpDate.Set(setting.e());
-    } else if (setting.l("UsersGroups") && setting.p()) {
+    } else if (setting.Is("UploadExpDate")) {
+      if (setting.IsGet()) return this.uploadExpDate.GetText();
+      this.uploadExpDate.Set(setting.GetValue());
+    } else if (setting.Is("UsersGroups") && setting.IsGet()) {
       {
         TextBuffer groups = new TextBuffer();
         ListUserGroups(groups);
         return groups.GetText();
       }
-    } else if (setting.l("Range")) {
-      if (setting.p()) return base.R.GetText();
-      base.R.Set(setting.H());
-    } else if (setting.l("UserId")) {
-      if (setting.p()) return this.userId.GetText();
-      this.userId.Set(setting.H());
-    } else if (setting.l("SpecialFolders")) {
-      if (setting.p()) return this.specialFolder.GetText();
-      this.specialFolder.Set(setting.H());
+    } else if (setting.Is("Range")) {
+      if (setting.IsGet()) return base.R.GetText();
+      base.R.Set(setting.GetValue());
+    } else if (setting.Is("UserId")) {
+      if (setting.IsGet()) return this.userId.GetText();
+      this.userId.Set(setting.GetValue());
+    } else if (setting.Is("SpecialFolders")) {
+      if (setting.IsGet()) return this.specialFolder.GetText();
+      this.specialFolder.Set(setting.GetValue());
     } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
       return oauth.ProcessSetting(setting);
-    } else if (setting.l("LogLevel")) {
-      if (setting.p()) return base.GetOrSetProperty(setting);
+    } else if (setting.Is("LogLevel")) {
+      if (setting.IsGet()) return base.GetOrSetProperty(setting);
       oauth.ProcessSetting(setting);
       return base.GetOrSetProperty(setting);
     } else return base.GetOrSetProperty(setting);
@@ -383,7 +383,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void ResumeUpload() {
-    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
+    RequireValue(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     // The resume URL is an absolute, pre-signed upload URL. It is used as given, without the
     // endpoint prefix or the bearer token, and its query string is decoded and rebuilt.
     absoluteUrl = omitAuthorization = decodeQuery = true;
@@ -413,28 +413,28 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string CreateFolder(string folderName) {
-    JB(folderName, "FolderName must be specified when calling this method.");
+    RequireValue(folderName, "FolderName must be specified when calling this method.");
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("children", "", url);
     // Note that the request body below writes the conflict behavior directly from renameIfExists,
     // giving "rename" or "fail", not the "replace" value UpdateConflictBehavior can produce.
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", renameIfExists ? "rename" : "fail", 2);
-    HeaderWriter.U("name", folderName, 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", renameIfExists ? "rename" : "fail", 2);
+    HeaderWriter.WriteProperty("name", folderName, 2);
     // fileSystemInfo is written only when at least one client time is set. A blank field inside it
     // is left to WriteStringField.
     if (clientCreatedTime.Length() > 0 || clientModifiedTime.Length() > 0) {
-      HeaderWriter.K("fileSystemInfo");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("fileSystemInfo");
+      HeaderWriter.BeginObject();
       WriteStringField("createdDateTime", clientCreatedTime.GetText(), 2);
       WriteStringField("lastModifiedDateTime", clientModifiedTime.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
     }
-    HeaderWriter.U("folder", "{}", 0);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.WriteProperty("folder", "{}", 0);
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/id");
     return base.NodeText();
   }
@@ -444,11 +444,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("createLink", "", url);
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("type", viewOnly ? "view" : "edit", 2);
-    HeaderWriter.U("scope", createLinkScope.GetText(), 2);
-    HeaderWriter.jR();
-    a(url.GetText(), 2, HeaderWriter.I());
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("type", viewOnly ? "view" : "edit", 2);
+    HeaderWriter.WriteProperty("scope", createLinkScope.GetText(), 2);
+    HeaderWriter.EndObject();
+    SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     SetPath("/json/link/webUrl");
     return base.NodeText();
   }
@@ -457,7 +457,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     TextBuffer url = new TextBuffer();
     BuildSelectedItemUrl("", "", url);
-    a(url.GetText(), 6, "");
+    SendTextRequest(url.GetText(), 6, "");
   }
 
   public void DownloadContent() {
@@ -481,7 +481,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     DriveInfo drive = new DriveInfo();
     BuildDriveUrl(url);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     this.ReadDrive("/json", drive);
     ClearDrives();
     AddDrive(drive);
@@ -529,7 +529,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
       if (maxResults > 0) JJ("$top", maxResults);
     }
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
     if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
@@ -545,14 +545,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   public void MoveItem(string targetParentId) {
     EnsureResourceSelected();
-    Z(targetParentId, "ParentId must be specified when calling this method.", true);
+    RequireValue(targetParentId, "ParentId must be specified when calling this method.", true);
     MoveOrCopy(targetParentId, "", false);
   }
 
   public void CheckCopyStatus() {
-    JB(this.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
+    RequireValue(this.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(this.copyStatusUrl.GetText(), 1, "");
+    SendTextRequest(this.copyStatusUrl.GetText(), 1, "");
     // The monitor response uses either key name for progress. Each value is reset on absence so
     // stale data from an earlier poll is not reported.
     if (! TryGetValue("/json/percentageComplete", this.percentComplete) && ! TryGetValue("/json/percentComplete", this.percentComplete)) this.percentComplete.Set("0.0");
@@ -565,9 +565,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void QueryUploadStatus() {
-    JB(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
+    RequireValue(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
     absoluteUrl = omitAuthorization = decodeQuery = true;
-    a(resumeUrl.GetText(), 1, "");
+    SendTextRequest(resumeUrl.GetText(), 1, "");
     ParseUploadStatus();
   }
 
@@ -632,7 +632,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string UploadFile(string fileName) {
-    JB(fileName, "FileName must be specified when calling this method.");
+    RequireValue(fileName, "FileName must be specified when calling this method.");
     ResourceItem item = new ResourceItem();
     item.H(fileName);
     UploadResource(item, true);
@@ -768,8 +768,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildSelectedItemUrl(copy ? "copy" : "", "", url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", this.conflictBehavior.GetText(), 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", this.conflictBehavior.GetText(), 2);
     if (copy) {
       WriteStringField("name", newName, 2);
     }
@@ -777,10 +777,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       TextBuffer savedDriveId = new TextBuffer();
       TextBuffer parentRef = new TextBuffer();
       parentRef.Set(targetParentId);
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
       if (copy && this.copyToDrive.Length() > 0) {
-        HeaderWriter.U("driveId", this.copyToDrive.GetText(), 2);
+        HeaderWriter.WriteProperty("driveId", this.copyToDrive.GetText(), 2);
         // ResolveRootId builds its URL from driveId, so the target drive is swapped in briefly to
         // resolve "root" there. The original value is restored even if the lookup throws.
         savedDriveId.Set(driveId.GetText());
@@ -793,14 +793,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         if (copy && this.copyToDrive.Length() > 0) driveId.Set(savedDriveId.GetText());
       }
 
-      HeaderWriter.U("id", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     }
 
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), copy ? 2 : 7, HeaderWriter.I());
+      SendTextRequest(url.GetText(), copy ? 2 : 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -808,7 +808,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (copy) {
       // An asynchronous copy returns no item. The Location header is the only handle for polling
       // through CheckCopyStatus.
-      this.copyStatusUrl.Set(eO("Location"));
+      this.copyStatusUrl.Set(GetResponseHeader("Location"));
       if (this.copyStatusUrl.Length() == 0) throw new ServiceException(600, "Server did not return copy status monitor URL.");
     }
   }
@@ -877,7 +877,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   protected internal void FetchResource(string id, string path, string relative, ResourceItem item) {
     TextBuffer url = new TextBuffer();
     BuildResourceUrl("", id, path, relative, "", url);
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     ReadResource("/json", item);
   }
 
@@ -888,18 +888,18 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.GetText());
     else Jm("search", "");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
       for (int i = 1; i <= count; i++) {
         AppendIndexed("/json/value", i, "/id");
-        ids.q(base.NodeText());
+        ids.Add(base.NodeText());
       }
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.GetText(), 1, "");
+        SendTextRequest(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -913,7 +913,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.GetText());
     else url.Set("/me/memberOf");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
     while (count > 0) {
@@ -921,13 +921,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         AppendIndexed("/json/value", i, "/@odata.type");
         if (Compare("#microsoft.graph.group", base.NodeText()) == 0) {
           AppendIndexed("/json/value", i, "/id");
-          ids.q(base.NodeText());
+          ids.Add(base.NodeText());
         }
       }
 
       if (TryGetValue("/json/@odata.nextLink", url)) {
         absoluteUrl = skipQueryParams = true;
-        a(url.GetText(), 1, "");
+        SendTextRequest(url.GetText(), 1, "");
         count = base.ChildCount();
       } else count = 0;
     }
@@ -985,7 +985,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
     absoluteUrl = skipQueryParams = isNextLink;
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
     // request or a mode change clears the list.
     if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
@@ -1094,10 +1094,10 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   private void ParseUploadStatus() {
     TextBuffer range = new TextBuffer();
-    base.ContentWriter.M("/json/expirationDateTime");
-    uploadExpDate.Set(base.ContentWriter.n());
-    base.ContentWriter.M("/json/nextExpectedRanges/[1]");
-    range.Set(base.ContentWriter.n());
+    base.ContentWriter.SelectPath("/json/expirationDateTime");
+    uploadExpDate.Set(base.ContentWriter.GetText());
+    base.ContentWriter.SelectPath("/json/nextExpectedRanges/[1]");
+    range.Set(base.ContentWriter.GetText());
     int dash = range.IndexOf('-');
     // nextExpectedRanges looks like "start-" or "start-end". The start offset becomes the resume
     // position, e.g. "327680-" gives 327680. A leading dash or no dash at all is rejected.
@@ -1134,27 +1134,27 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     else BuildItemUrl("createUploadSession", "", item.pj(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.K("item");
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.SetNextName("item");
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
     if (isNew) {
-      HeaderWriter.U("name", item.pv(), 2);
+      HeaderWriter.WriteProperty("name", item.pv(), 2);
       if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
-        HeaderWriter.K("fileSystemInfo");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("fileSystemInfo");
+        HeaderWriter.BeginObject();
         WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
         WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
 
     }
 
-    HeaderWriter.jR();
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 2, HeaderWriter.I());
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1170,7 +1170,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildDriveUrl(url);
     url.Append("/root");
     Jm("$select", "id");
-    a(url.GetText(), 1, "");
+    SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/id");
     id.Set(base.NodeText());
   }
@@ -1209,7 +1209,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         er("application/octet-stream");
         try {
           eS(0L);
-          a(url.GetText(), 5, "");
+          SendTextRequest(url.GetText(), 5, "");
         } finally {
           mH();
         }
@@ -1256,38 +1256,38 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     BuildItemUrl("", item.Z(), item.pj(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
-    HeaderWriter.jf();
-    HeaderWriter.U("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-    HeaderWriter.U("name", item.pv(), 2);
+    HeaderWriter.BeginObject();
+    HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
+    HeaderWriter.WriteProperty("name", item.pv(), 2);
     WriteStringField("description", item.U(), 2);
     parentRef.Set(item.pc());
     ResolveRootId(parentRef);
     if (parentRef.Length() > 0) {
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
-      HeaderWriter.U("id", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
+      HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     } else if (GetLength(item.pa()) > 0) {
       parentRef.Set("/drive/root:");
       parentRef.Append(item.pa());
-      HeaderWriter.K("parentReference");
-      HeaderWriter.jf();
-      HeaderWriter.U("path", parentRef.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.SetNextName("parentReference");
+      HeaderWriter.BeginObject();
+      HeaderWriter.WriteProperty("path", parentRef.GetText(), 2);
+      HeaderWriter.EndObject();
     }
 
     if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
-      HeaderWriter.K("fileSystemInfo");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("fileSystemInfo");
+      HeaderWriter.BeginObject();
       WriteStringField("createdDateTime", this.clientCreatedTime.GetText(), 2);
       WriteStringField("lastModifiedDateTime", this.clientModifiedTime.GetText(), 2);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
     }
 
-    HeaderWriter.jR();
+    HeaderWriter.EndObject();
     try {
       SetOtherHeaders(headers.GetText());
-      a(url.GetText(), 7, HeaderWriter.I());
+      SendTextRequest(url.GetText(), 7, HeaderWriter.GetOutput());
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
     }
@@ -1306,12 +1306,12 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // for 10 bytes.
     SetContentRange(0L, length - 1L, length);
     bool fromBuffer = eh(tempPath);
-    if (fromBuffer && uploadBuffer.l() == 0) return;
+    if (fromBuffer && uploadBuffer.Length() == 0) return;
     try {
       eS(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
-      if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.v(), uploadBuffer.l(), true);
-      else a(resumeUrl.GetText(), 5, "");
+      if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.ToArray(), uploadBuffer.Length(), true);
+      else SendTextRequest(resumeUrl.GetText(), 5, "");
     } finally {
       mH();
     }
@@ -1322,8 +1322,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // Each fragment covers bytes from rct to rct plus its length minus one. After sending, rct
     // moves to the running total. A 202 response means more data is expected, so the server's
     // expected range replaces rct.
-    SetContentRange(transferOffset, this.transferOffset + fragment.l() - 1L, total);
-    SendRequestBody(resumeUrl.GetText(), 5, fragment.v(), fragment.l(), true);
+    SetContentRange(transferOffset, this.transferOffset + fragment.Length() - 1L, total);
+    SendRequestBody(resumeUrl.GetText(), 5, fragment.ToArray(), fragment.Length(), true);
     transferOffset = total;
     TextBuffer status = new TextBuffer();
     status.Set(iz());
@@ -1357,7 +1357,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     int queryStart;
     for (int i = 0; i < this.queryParams.Count; i++) {
       NameValuePair param = (NameValuePair)this.queryParams[i];
-      Jm(param.b(), param.n());
+      Jm(param.GetName(), param.GetValue());
     }
 
     queryStart = url.IndexOf('?');
@@ -1368,8 +1368,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       TextBuffer name = new TextBuffer();
       TextBuffer value = new TextBuffer();
       int index = 0;
-      while (index < pairs.x()) {
-        name.Set(pairs.H(index));
+      while (index < pairs.GetCount()) {
+        name.Set(pairs.Get(index));
         int separator = name.IndexOf('=');
         if (separator >= 0 && separator < name.Length() - 1) {
           if (separator == 0) {
@@ -1395,9 +1395,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     for (int i = 0; i < this.rda.Count; i++) {
       NameValuePair param = (NameValuePair)this.rda[i];
       url.Append(i > 0 ? '&' : '?');
-      url.AppendUrlEncoded(param.b());
+      url.AppendUrlEncoded(param.GetName());
       url.Append('=');
-      url.AppendUrlEncoded(param.n());
+      url.AppendUrlEncoded(param.GetValue());
     }
   }
 
@@ -1447,8 +1447,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer message = new TextBuffer();
     base.ResetContentWriter();
     try {
-      base.ContentWriter.I(response.GetText());
-      base.ContentWriter.jI();
+      base.ContentWriter.AppendInput(response.GetText());
+      base.ContentWriter.Parse();
       message.Set("Server Error");
       if (base.PathExists("/json/error/code")) {
         message.AppendFormat(" [%s]: ", base.NodeText());
@@ -1456,8 +1456,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         message.Append(": ");
       }
 
-      base.ContentWriter.M("/json/error/message");
-      message.Append(base.ContentWriter.n());
+      base.ContentWriter.SelectPath("/json/error/message");
+      message.Append(base.ContentWriter.GetText());
     } catch (System.Exception) {
       message.Append(response.GetText());
     }

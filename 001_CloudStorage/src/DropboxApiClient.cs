@@ -95,7 +95,7 @@ namespace CloudStorage {
       changeMarker.Clear();
       requestHeaders.Clear();
       resources.Clear();
-      uploadContent.q();
+      uploadContent.Clear();
       folderCursor.Clear();
       fileCategories.Clear();
       fileExtensions.Clear();
@@ -224,11 +224,11 @@ namespace CloudStorage {
     }
 
     public byte[] ResetContentWriter() {
-      return uploadContent.v();
+      return uploadContent.ToArray();
     }
 
     public void SetUploadContent(byte[] value) {
-      uploadContent.C(value);
+      uploadContent.Set(value);
     }
 
     public string GetFolderCursor() {
@@ -341,82 +341,82 @@ namespace CloudStorage {
     }
 
     protected internal override string GetOrSetProperty(ConfigLine setting) {
-      if (setting.l("AccountHomeNamespace") && setting.p()) {
+      if (setting.Is("AccountHomeNamespace") && setting.IsGet()) {
         return account.K();
-      } else if (setting.l("AccountHomePath") && setting.p()) {
+      } else if (setting.Is("AccountHomePath") && setting.IsGet()) {
         return account.a();
-      } else if (setting.l("AccountRootNamespace") && setting.p()) {
+      } else if (setting.Is("AccountRootNamespace") && setting.IsGet()) {
         return account.n();
-      } else if (setting.l("AllowCopySharedFolders")) {
-        if (setting.p()) return allowCopySharedFolders ? "True" : "False";
-        allowCopySharedFolders = setting.g();
-      } else if (setting.l("AllowFolderDownloads")) {
-        if (setting.p()) return allowFolderDownloads ? "True" : "False";
-        allowFolderDownloads = setting.g();
-      } else if (setting.l("AllowOwnershipTransfers")) {
-        if (setting.p()) return allowOwnershipTransfers ? "True" : "False";
-        allowOwnershipTransfers = setting.g();
-      } else if (setting.l("ClientModifiedTime")) {
-        if (setting.p()) return clientModifiedTime.GetText();
-        clientModifiedTime.Set(setting.e());
-      } else if (setting.l("CreateLinkExpiration")) {
-        if (setting.p()) return createLinkExpiration.GetText();
-        createLinkExpiration.Set(setting.e());
-      } else if (setting.l("CreateLinkPassword")) {
-        if (setting.p()) return createLinkPassword.GetText();
-        createLinkPassword.Set(setting.e());
-      } else if (setting.l("CreateLinkVisibility")) {
-        if (setting.p()) return GetCreateLinkVisibility().ToString() ?? "";
-        SetCreateLinkVisibility(setting.W());
-      } else if (setting.l("DateFormat")) {
-        if (setting.p()) return dateFormat.GetText();
-        dateFormat.Set(setting.e());
-      } else if (setting.l("IfRevision")) {
-        if (setting.p()) return GetRevisionId();
-        HasPath(setting.e());
-      } else if (setting.l("IncludeDeleted")) {
-        if (setting.p()) return includeDeleted ? "True" : "False";
-        includeDeleted = setting.g();
-      } else if (setting.l("IncludeMounted")) {
-        if (setting.p()) return includeMounted ? "True" : "False";
-        includeMounted = setting.g();
-      } else if (setting.l("ListRevisionsMode")) {
-        if (setting.p()) return GetListRevisionsMode().ToString() ?? "";
-        SetListRevisionsMode(setting.W());
-      } else if (setting.l("MaxResults")) {
-        if (setting.p()) return GetMaxResults().ToString() ?? "";
-        SetMaxResults(setting.W());
-      } else if (setting.l("MaxRevisionResults")) {
-        if (setting.p()) return ParentNode().ToString() ?? "";
-        SetMaxRevisionResults(setting.W());
-      } else if (setting.l("MaxSearchResults")) {
-        if (setting.p()) return GetMaxSearchResults().ToString() ?? "";
-        SetMaxSearchResults(setting.W());
-      } else if (setting.l("MuteFileUploads")) {
-        if (setting.p()) return muteFileUploads ? "True" : "False";
-        muteFileUploads = setting.g();
-      } else if (setting.l("PermanentlyDelete")) {
-        if (setting.p()) return permanentlyDelete ? "True" : "False";
-        permanentlyDelete = setting.g();
-      } else if (setting.l("RecurseSubfolders")) {
-        if (setting.p()) return recurseSubfolders ? "True" : "False";
-        recurseSubfolders = setting.g();
-      } else if (setting.l("RenameIfExists")) {
-        if (setting.p()) return GetRenameIfExists() ? "True" : "False";
-        SetRenameIfExists(setting.g());
-      } else if (setting.l("ThumbnailFormat")) {
-        if (setting.p()) return GetThumbnailFormat().ToString() ?? "";
-        SetThumbnailFormat(setting.W());
-      } else if (setting.l("ThumbnailMode")) {
-        if (setting.p()) return GetThumbnailMode().ToString() ?? "";
-        SetThumbnailMode(setting.W());
-      } else if (setting.l("ThumbnailSize")) {
-        if (setting.p()) return GetThumbnailSize().ToString() ?? "";
-        SetThumbnailSize(setting.W());
+      } else if (setting.Is("AllowCopySharedFolders")) {
+        if (setting.IsGet()) return allowCopySharedFolders ? "True" : "False";
+        allowCopySharedFolders = setting.BoolValue();
+      } else if (setting.Is("AllowFolderDownloads")) {
+        if (setting.IsGet()) return allowFolderDownloads ? "True" : "False";
+        allowFolderDownloads = setting.BoolValue();
+      } else if (setting.Is("AllowOwnershipTransfers")) {
+        if (setting.IsGet()) return allowOwnershipTransfers ? "True" : "False";
+        allowOwnershipTransfers = setting.BoolValue();
+      } else if (setting.Is("ClientModifiedTime")) {
+        if (setting.IsGet()) return clientModifiedTime.GetText();
+        clientModifiedTime.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkExpiration")) {
+        if (setting.IsGet()) return createLinkExpiration.GetText();
+        createLinkExpiration.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkPassword")) {
+        if (setting.IsGet()) return createLinkPassword.GetText();
+        createLinkPassword.Set(setting.GetValue());
+      } else if (setting.Is("CreateLinkVisibility")) {
+        if (setting.IsGet()) return GetCreateLinkVisibility().ToString() ?? "";
+        SetCreateLinkVisibility(setting.IntValue());
+      } else if (setting.Is("DateFormat")) {
+        if (setting.IsGet()) return dateFormat.GetText();
+        dateFormat.Set(setting.GetValue());
+      } else if (setting.Is("IfRevision")) {
+        if (setting.IsGet()) return GetRevisionId();
+        HasPath(setting.GetValue());
+      } else if (setting.Is("IncludeDeleted")) {
+        if (setting.IsGet()) return includeDeleted ? "True" : "False";
+        includeDeleted = setting.BoolValue();
+      } else if (setting.Is("IncludeMounted")) {
+        if (setting.IsGet()) return includeMounted ? "True" : "False";
+        includeMounted = setting.BoolValue();
+      } else if (setting.Is("ListRevisionsMode")) {
+        if (setting.IsGet()) return GetListRevisionsMode().ToString() ?? "";
+        SetListRevisionsMode(setting.IntValue());
+      } else if (setting.Is("MaxResults")) {
+        if (setting.IsGet()) return GetMaxResults().ToString() ?? "";
+        SetMaxResults(setting.IntValue());
+      } else if (setting.Is("MaxRevisionResults")) {
+        if (setting.IsGet()) return ParentNode().ToString() ?? "";
+        SetMaxRevisionResults(setting.IntValue());
+      } else if (setting.Is("MaxSearchResults")) {
+        if (setting.IsGet()) return GetMaxSearchResults().ToString() ?? "";
+        SetMaxSearchResults(setting.IntValue());
+      } else if (setting.Is("MuteFileUploads")) {
+        if (setting.IsGet()) return muteFileUploads ? "True" : "False";
+        muteFileUploads = setting.BoolValue();
+      } else if (setting.Is("PermanentlyDelete")) {
+        if (setting.IsGet()) return permanentlyDelete ? "True" : "False";
+        permanentlyDelete = setting.BoolValue();
+      } else if (setting.Is("RecurseSubfolders")) {
+        if (setting.IsGet()) return recurseSubfolders ? "True" : "False";
+        recurseSubfolders = setting.BoolValue();
+      } else if (setting.Is("RenameIfExists")) {
+        if (setting.IsGet()) return GetRenameIfExists() ? "True" : "False";
+        SetRenameIfExists(setting.BoolValue());
+      } else if (setting.Is("ThumbnailFormat")) {
+        if (setting.IsGet()) return GetThumbnailFormat().ToString() ?? "";
+        SetThumbnailFormat(setting.IntValue());
+      } else if (setting.Is("ThumbnailMode")) {
+        if (setting.IsGet()) return GetThumbnailMode().ToString() ?? "";
+        SetThumbnailMode(setting.IntValue());
+      } else if (setting.Is("ThumbnailSize")) {
+        if (setting.IsGet()) return GetThumbnailSize().ToString() ?? "";
+        SetThumbnailSize(setting.IntValue());
       } else if (oauth != null && oauth.IsUnknownProperty(setting)) {
         return oauth.ProcessSetting(setting);
-      } else if (setting.l("LogLevel")) {
-        if (setting.p()) return base.GetOrSetProperty(setting);
+      } else if (setting.Is("LogLevel")) {
+        if (setting.IsGet()) return base.GetOrSetProperty(setting);
         oauth.ProcessSetting(setting);
         return base.GetOrSetProperty(setting);
       } else return base.GetOrSetProperty(setting);
@@ -448,11 +448,11 @@ namespace CloudStorage {
       NormalizeResourcePath("NewFolderPath", folderPath, true, true, false, false, false, path);
       ResolveIdPath(path);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteBool("autorename", renameIfExists);
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/files/create_folder_v2", 2, HeaderWriter.GetOutput());
       SetPath("/json/metadata/id");
       return NodeText();
     }
@@ -466,19 +466,19 @@ namespace CloudStorage {
       if (createLinkVisibility == 2 && createLinkPassword.Length() == 0) throw new ServiceException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
 
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
-      HeaderWriter.K("settings");
-      HeaderWriter.jf();
+      HeaderWriter.SetNextName("settings");
+      HeaderWriter.BeginObject();
 
       VisibilityToString(createLinkVisibility, path);
       WriteRaw("requested_visibility", path.GetText());
       path.Set(createLinkVisibility == 2 ? createLinkPassword.GetText() : "");
       WriteStringField("link_password", path.GetText(), 2);
       WriteStringField("expires", createLinkExpiration.GetText(), 2);
-      HeaderWriter.jR();
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, HeaderWriter.GetOutput());
       SetPath("/json/url");
       return NodeText();
     }
@@ -487,11 +487,11 @@ namespace CloudStorage {
       var path = new TextBuffer();
       NormalizeResourcePath("Resource", resource, true, true, true, false, false, path);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteStringField("parent_rev", revisionId.GetText(), 2);
-      HeaderWriter.jR();
-      a(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, HeaderWriter.GetOutput());
     }
 
     public void DownloadResource(string resource) {
@@ -505,7 +505,7 @@ namespace CloudStorage {
       if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
       var isExport = (!isFolder && GetLength(metadata.a()) > 0);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       if (!isFolder && downloadType == 1) {
         ThumbnailFormatToString(thumbnailFormat, path);
@@ -515,8 +515,8 @@ namespace CloudStorage {
         ThumbnailSizeToString(thumbnailSize, path);
         WriteRaw("size", path.GetText());
       }
-      HeaderWriter.jR();
-      Jm("arg", HeaderWriter.I());
+      HeaderWriter.EndObject();
+      Jm("arg", HeaderWriter.GetOutput());
       if (isFolder) {
         DownloadFrom("https://content.dropboxapi.com/2/files/download_zip", false);
       }
@@ -559,10 +559,10 @@ namespace CloudStorage {
         mR();
         account.x();
         omitContentType = true;
-        a("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
+        SendTextRequest("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
         ParseAccount(account);
         omitContentType = true;
-        a("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
+        SendTextRequest("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
         ParseSpaceUsage(account);
       }
       finally {
@@ -579,7 +579,7 @@ namespace CloudStorage {
       // WaitForChanges and by later listings.
       url.Append("/get_latest_cursor");
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
       WriteBool("recursive", recurseSubfolders);
       WriteBool("include_deleted", includeDeleted);
@@ -587,8 +587,8 @@ namespace CloudStorage {
       if (maxResults > 0) {
         WriteInt("limit", maxResults);
       }
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
       // Setting the marker also clears any list cursor left by an earlier paged listing.
       SetChangeMarker(PathExists("/json/cursor") ? NodeText() : "");
     }
@@ -626,19 +626,19 @@ namespace CloudStorage {
       NormalizeResourcePath("Resource", resource, true, true, true, false, true, path);
       base.ResetHeaderWriter();
       if (sharedLinksCursor.Length() > 0) {
-        HeaderWriter.jf();
+        HeaderWriter.BeginObject();
         WriteRaw("cursor", sharedLinksCursor.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else if (path.Length() > 0) {
-        HeaderWriter.jf();
+        HeaderWriter.BeginObject();
         WriteRaw("path", path.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else {
         omitContentType = true;
       }
-      a("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.I());
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
       if (base.m == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
@@ -664,22 +664,22 @@ namespace CloudStorage {
       // call takes the bare revision.
       revisionValue.RemoveStart(4);
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("rev", revisionValue.GetText());
       WriteRaw("path", toPath.GetText());
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/files/restore", 2, HeaderWriter.GetOutput());
       SetPath("/json/id");
       return NodeText();
     }
 
     public void RevokeSharedLink(string sharedLink) {
-      JB(sharedLink, "Invalid value provided for SharedLink.");
+      RequireValue(sharedLink, "Invalid value provided for SharedLink.");
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("url", sharedLink);
-      HeaderWriter.jR();
-      SendTextRequest("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.I(), false);
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/sharing/revoke_shared_link", 2, HeaderWriter.GetOutput(), false);
     }
 
     public void SearchResources(string folder, string query) {
@@ -738,10 +738,10 @@ namespace CloudStorage {
       if (changeMarker.Length() == 0) throw new ServiceException(202, "NextChangeMarker must be populated before calling this method.");
 
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("cursor", changeMarker.GetText());
       WriteInt("timeout", timeout);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
       var changed = false;
       var previousTimeout = ((ITimeoutSettings)this).C();
       try {
@@ -752,7 +752,7 @@ namespace CloudStorage {
         // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
         // this one request only.
         omitAuthorization = true;
-        a("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.I());
+        SendTextRequest("https://notify.dropboxapi.com/2/files/list_folder/longpoll", 2, HeaderWriter.GetOutput());
         changed = (PathExists("/json/changes") && IsTrue());
       }
       finally {
@@ -763,29 +763,29 @@ namespace CloudStorage {
 
     private void BuildUploadArgs(string path, string mode, long length, TextBuffer result) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
       // after the fields closes the extra commit object.
       if (length > 0L && rcv) {
         if (uploadSessionId.Length() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
 
-        HeaderWriter.K("cursor");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("cursor");
+        HeaderWriter.BeginObject();
         WriteRaw("session_id", uploadSessionId.GetText());
         WriteLong("offset", length);
-        HeaderWriter.jR();
-        HeaderWriter.K("commit");
-        HeaderWriter.jf();
+        HeaderWriter.EndObject();
+        HeaderWriter.SetNextName("commit");
+        HeaderWriter.BeginObject();
       }
       WriteRaw("path", path);
       // The update mode has to be an object that carries the revision to update from. The add and
       // overwrite modes are sent as plain strings.
       if (Compare(mode, "update") == 0) {
-        HeaderWriter.K("mode");
-        HeaderWriter.jf();
+        HeaderWriter.SetNextName("mode");
+        HeaderWriter.BeginObject();
         WriteRaw(".tag", mode);
         WriteRaw("update", revisionId.GetText());
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
       else {
         WriteRaw("mode", mode);
@@ -795,11 +795,11 @@ namespace CloudStorage {
       // format. If either value is empty, the time is passed through unchanged.
       WriteStringField("client_modified", ConvertDate(clientModifiedTime.GetText(), dateFormat.GetText(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
       WriteBool("mute", muteFileUploads);
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
       if (length > 0L && rcv) {
-        HeaderWriter.jR();
+        HeaderWriter.EndObject();
       }
-      result.Set(HeaderWriter.I());
+      result.Set(HeaderWriter.GetOutput());
     }
 
     private void NormalizeResourcePath(string parameterName, string value, bool allowPath, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer result) {
@@ -830,14 +830,14 @@ namespace CloudStorage {
 
     private void CopyOrMove(string fromPath, string toPath, bool copy) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("from_path", fromPath);
       WriteRaw("to_path", toPath);
       WriteBool("autorename", renameIfExists);
       WriteBool((copy ? "allow_shared_folder" : "allow_ownership_transfer"), (copy ? allowCopySharedFolders : allowOwnershipTransfers));
-      HeaderWriter.jR();
+      HeaderWriter.EndObject();
 
-      a((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.I());
+      SendTextRequest((copy ? "https://api.dropboxapi.com/2/files/copy_v2" : "https://api.dropboxapi.com/2/files/move_v2"), 2, HeaderWriter.GetOutput());
     }
 
     private void DownloadFrom(string url, bool directDownload) {
@@ -959,11 +959,11 @@ namespace CloudStorage {
 
     protected internal void GetMetadata(string path, ResourceMetadata result) {
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       WriteRaw("path", path);
       WriteBool("include_deleted", includeDeleted);
-      HeaderWriter.jR();
-      a("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest("https://api.dropboxapi.com/2/files/get_metadata", 2, HeaderWriter.GetOutput());
       ParseResource("/json", result);
     }
 
@@ -1044,7 +1044,7 @@ namespace CloudStorage {
       var value = new TextBuffer();
       var continuing = false;
       base.ResetHeaderWriter();
-      HeaderWriter.jf();
+      HeaderWriter.BeginObject();
       switch (operation) {
         case 0:
         case 1:
@@ -1097,8 +1097,8 @@ namespace CloudStorage {
             var items = new StringList();
             url.Set("https://api.dropboxapi.com/2/files/search_v2");
             WriteRaw("query", query);
-            HeaderWriter.K("options");
-            HeaderWriter.jf();
+            HeaderWriter.SetNextName("options");
+            HeaderWriter.BeginObject();
             WriteStringField("path", path, 2);
             SearchModeToString(searchMode, value);
             WriteRaw("file_status", value.GetText());
@@ -1110,12 +1110,12 @@ namespace CloudStorage {
             if (maxSearchResults > 0) {
               WriteInt("max_results", maxSearchResults);
             }
-            HeaderWriter.jR();
+            HeaderWriter.EndObject();
           }
           break;
       }
-      HeaderWriter.jR();
-      a(url.GetText(), 2, HeaderWriter.I());
+      HeaderWriter.EndObject();
+      SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
@@ -1395,7 +1395,7 @@ namespace CloudStorage {
           q(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
           Jm("arg", args.GetText());
-          a("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
+          SendTextRequest("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
           uploadSessionId.Clear();
         }
         else {
@@ -1422,10 +1422,10 @@ namespace CloudStorage {
         eS(length);
         var sendContent = eh(file);
         if (sendContent) {
-          SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.v(), uploadContent.l(), true);
+          SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.ToArray(), uploadContent.Length(), true);
         }
         else {
-          a("https://content.dropboxapi.com/2/files/upload", 2, "");
+          SendTextRequest("https://content.dropboxapi.com/2/files/upload", 2, "");
         }
       }
       finally {
@@ -1443,7 +1443,7 @@ namespace CloudStorage {
         args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), transferOffset);
         Jm("arg", args.GetText());
       }
-      SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.v(), chunk.l(), starting);
+      SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.ToArray(), chunk.Length(), starting);
       if (starting) {
         if (!PathExists("/json/session_id")) throw new ServiceException(600, "Failed to create upload session.");
 
@@ -1451,7 +1451,7 @@ namespace CloudStorage {
       }
       // The offset advances by the chunk length. For example, after chunks of 4096 and 4096 bytes
       // starting at 0, the next append is sent at offset 8192.
-      transferOffset += chunk.l();
+      transferOffset += chunk.Length();
     }
 
     private void BuildUrl(string url, TextBuffer result) {
@@ -1462,7 +1462,7 @@ namespace CloudStorage {
       var index = 0;
       while (index < requestHeaders.Count) {
         var header = (NameValuePair)requestHeaders[index];
-        Jm(header.b(), header.n());
+        Jm(header.GetName(), header.GetValue());
         index++;
       }
       // Query parameters already in the URL are split out and re-added as parameters, so the query
@@ -1474,8 +1474,8 @@ namespace CloudStorage {
         result.KeepRange(0, queryStart);
         var name = new TextBuffer();
         var value = new TextBuffer();
-        for (var part = 0; part < parts.x(); part++) {
-          name.Set(parts.H(part));
+        for (var part = 0; part < parts.GetCount(); part++) {
+          name.Set(parts.Get(part));
           var separator = name.IndexOf('=');
           // A part with no "=" or with an empty value becomes a name with an empty value. A part
           // starting with "=" has no name and is dropped.
@@ -1494,9 +1494,9 @@ namespace CloudStorage {
       for (var parameter = 0; parameter < rda.Count; parameter++) {
         var pair = (NameValuePair)rda[parameter];
         result.Append((parameter > 0 ? '&' : '?'));
-        result.AppendUrlEncoded(pair.b());
+        result.AppendUrlEncoded(pair.GetName());
         result.Append('=');
-        result.AppendUrlEncoded(pair.n());
+        result.AppendUrlEncoded(pair.GetValue());
       }
     }
 
@@ -1557,9 +1557,9 @@ namespace CloudStorage {
       var message = new TextBuffer();
       base.ResetContentWriter();
       try {
-        base.ContentWriter.I(response.GetText());
-        base.ContentWriter.jI();
-        base.ContentWriter.M("/json/error/.tag");
+        base.ContentWriter.AppendInput(response.GetText());
+        base.ContentWriter.Parse();
+        base.ContentWriter.SelectPath("/json/error/.tag");
         message.Format("Server Error [%s]", NodeText());
         if (PathExists("/json/user_message")) {
           message.AppendFormat(": %s", NodeText());

@@ -51,7 +51,7 @@ namespace CloudStorage {
 		private ObjectList2 Resources { get { return j; } }
 		private IAuthMethod icm { get { return DownloadStream; } }
 		private IDropboxListing eventSink { get { return listener; } }
-		private JsonBodyWriter jsonWriter { get { return dud; } }
+		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
 
 		public bool IsIncludeDeleted() { return includeDeleted; }
 		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
@@ -62,22 +62,22 @@ namespace CloudStorage {
 		private void SetContinueCursor(string value) { continueCursor.Set(value); }
 		private void SetSearchCursor(string value) { searchCursor.Set(value); }
 		private bool ReadBool() { return S(); }
-		private string ReadText() { return I(); }
-		private string GetText() { return I(); }
-		private long GetLong() { return Z(); }
+		private string ReadText() { return GetResponseText(); }
+		private string GetText() { return GetResponseText(); }
+		private long GetLong() { return GetResponseLong(); }
 		private int ChildCount() { return C(); }
 		private int Compare(string a, string b) { return CompareNames(a, b); }
 		private int LengthOf(string value) { return GetLength(value); }
-		private Task<bool> HasPathAsync(string path) { return l(path); }
-		private Task<bool> SelectPathAsync(string path) { return l(path); }
-		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task<bool> HasPathAsync(string path) { return TrySelectAsync(path); }
+		private Task<bool> SelectPathAsync(string path) { return TrySelectAsync(path); }
+		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteIntAsync(string name, int value) { return f(name, value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
 		private new bool eZ(string value) { return GetLength(value) > 0 && IsValidPath(value); }
 		private void ResetFields() { ResetProperties(); }
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
-		private string po() { return IR(); }
+		private string po() { return GetAuthorization(); }
 		private void Ql(string value) { ce(value); }
 
 		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
@@ -88,11 +88,11 @@ namespace CloudStorage {
 
 		/// <summary>A JSON array of strings (type 2: left out when empty).</summary>
 		private async Task X(string name, StringList2 values, int type) {
-			if (type == 2 && values.U() == 0) return;
-			await dud.W(name);
-			await dud.Lr();
-			for (int index = 0; index < values.U(); index++) await dud.C(values.U(index), 0);
-			await dud.Ln();
+			if (type == 2 && values.Count() == 0) return;
+			await JsonBody.WriteNameAsync(name);
+			await JsonBody.BeginArrayAsync();
+			for (int index = 0; index < values.Count(); index++) await JsonBody.WriteItemAsync(values.Get(index), 0);
+			await JsonBody.EndArrayAsync();
 		}
 
 		/// <summary>Converts a time text from one format to another (an empty format leaves it as it is).</summary>

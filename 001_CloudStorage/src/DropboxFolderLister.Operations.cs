@@ -10,11 +10,11 @@ namespace CloudStorage
 			TextBuffer2 request = new TextBuffer2();
 			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
 			base.K();
-			await dud.Lq();
-			await i("path", request.GetText());
+			await JsonBody.BeginObjectAsync();
+			await WriteJsonStringAsync("path", request.GetText());
 			await f("parent_rev", updateRevision.GetText(), 2);
-			await dud.LE();
-			await T(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, dud.r());
+			await JsonBody.EndObjectAsync();
+			await SendCommandAsync(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
 		}
 
 		private async Task DownloadResourceAsync(string path)
@@ -30,23 +30,23 @@ namespace CloudStorage
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
 			base.K();
-			await dud.Lq();
-			await i("path", request.GetText());
+			await JsonBody.BeginObjectAsync();
+			await WriteJsonStringAsync("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
 			// which is the get_thumbnail case below.
 			if (!isFolder && downloadType == 1)
 			{
 				FormatThumbnailFormat(thumbnailFormat, request);
-				await i("format", request.GetText());
+				await WriteJsonStringAsync("format", request.GetText());
 				FormatThumbnailMode(thumbnailMode, request);
-				await i("mode", request.GetText());
+				await WriteJsonStringAsync("mode", request.GetText());
 				FormatThumbnailSize(thumbnailSize, request);
-				await i("size", request.GetText());
+				await WriteJsonStringAsync("size", request.GetText());
 			}
-			await dud.LE();
+			await JsonBody.EndObjectAsync();
 			// Content endpoints take their JSON in the "arg" header, so it is set before the
 			// request is sent.
-			jR("arg", dud.r());
+			AddHeader("arg", JsonBody.ToJson());
 			if (isFolder)
 			{
 				await UploadRangeAsync("https://content.dropboxapi.com/2/files/download_zip", false);
@@ -98,10 +98,10 @@ namespace CloudStorage
 				requestContext.J();
 				// dwv is set again before each call, so both requests run with it true.
 				omitRequestBody = true;
-				await T("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
+				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
 				await LoadAccountInfoAsync(requestContext);
 				omitRequestBody = true;
-				await T("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
+				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
 				await LoadSpaceAllocationAsync(requestContext);
 			}
 			finally
@@ -120,18 +120,18 @@ namespace CloudStorage
 			url.Set("https://api.dropboxapi.com/2/files/list_folder");
 			url.Append("/get_latest_cursor");
 			base.K();
-			await dud.Lq();
-			await i("path", request.GetText());
+			await JsonBody.BeginObjectAsync();
+			await WriteJsonStringAsync("path", request.GetText());
 			await base.R("recursive", recurseSubfolders);
 			await base.R("include_deleted", N);
 			await base.R("include_mounted_folders", includeMounted);
 			if (maxResults > 0)
 				await f("limit", maxResults);
-			await dud.LE();
-			await T(url.GetText(), 2, dud.r());
-			bool hasCursor = await l("/json/cursor");
+			await JsonBody.EndObjectAsync();
+			await SendCommandAsync(url.GetText(), 2, JsonBody.ToJson());
+			bool hasCursor = await TrySelectAsync("/json/cursor");
 			// With no cursor in the response, an empty string is reported.
-			SetLatestCursor(hasCursor ? I() : "");
+			SetLatestCursor(hasCursor ? GetResponseText() : "");
 		}
 
 		private async Task ListResourceAsync(string path)

@@ -18,7 +18,7 @@ namespace CloudStorage
 				if (await CanSkipUploadAsync(filePath)) {
 					// The 2 passed here and below is the same value used for the session
 					// endpoints, so every upload path goes through one request shape.
-					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, content.b(), content.r(), true);
+					await SendChunkAsync("https://content.dropboxapi.com/2/files/upload", 2, content.GetBytes(), content.GetLength(), true);
 				} else {
 					await SendCommandAsync("https://content.dropboxapi.com/2/files/upload", 2, "");
 				}
@@ -46,20 +46,20 @@ namespace CloudStorage
 				}
 			}
 			// Only the starting request passes true for isLast; appended chunks pass false.
-			await SendChunkAsync((isNewSession ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2"), 2, chunk.b(), chunk.r(), isNewSession);
+			await SendChunkAsync((isNewSession ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2"), 2, chunk.GetBytes(), chunk.GetLength(), isNewSession);
 			if (isNewSession) {
-				bool hasSessionId = await l("/json/session_id");
+				bool hasSessionId = await TrySelectAsync("/json/session_id");
 				if (!(hasSessionId)) {
 					// A start reply without a session id leaves nothing to append to, so it is
 					// raised as a service error instead of retrying with no cursor.
 					throw new ApiException(600, "Failed to create upload session.");
 				} else {
-					h.Set(I());
+					h.Set(GetResponseText());
 				}
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at
 			// StartByte 8192 give 12288 for the next append.
-			StartByte = StartByte + chunk.r();
+			StartByte = StartByte + chunk.GetLength();
 		}
 
 		/// <summary>
@@ -71,19 +71,19 @@ namespace CloudStorage
 			TextBuffer2 log = new TextBuffer2();
 			r();
 			try {
-				due.p(error.GetText());
-				await due.LP();
-				due.C("/json/error/.tag");
-				log.Format("Server Error [%s]", I());
+				JsonDocument.Load(error.GetText());
+				await JsonDocument.ParseAsync();
+				JsonDocument.SelectPath("/json/error/.tag");
+				log.Format("Server Error [%s]", GetResponseText());
 				// A user-facing message is preferred; the error summary is only used when none is
 				// present.
-				bool isUserMessage = await l("/json/user_message");
+				bool isUserMessage = await TrySelectAsync("/json/user_message");
 				if (isUserMessage) {
-					log.AppendFormat(": %s", I());
+					log.AppendFormat(": %s", GetResponseText());
 				} else {
-					bool hasSummary = await l("/json/error_summary");
+					bool hasSummary = await TrySelectAsync("/json/error_summary");
 					if (hasSummary) {
-						log.AppendFormat(": %s", I());
+						log.AppendFormat(": %s", GetResponseText());
 						log.Append('.');
 					}
 				}

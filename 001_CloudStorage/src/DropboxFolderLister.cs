@@ -147,12 +147,12 @@ namespace CloudStorage {
             resumeState = 0;
             pending = this.owner.oauthFlow.p(this.request).GetAwaiter();
           }
-          else if (!this.request.H("LogLevel"))
+          else if (!this.request.Matches("LogLevel"))
           {
             resumeState = 4;
             pending = this.owner.GetSettingAsync(this.request).GetAwaiter();
           }
-          else if (this.request.a())
+          else if (this.request.IsQuery())
           {
             resumeState = 1;
             pending = this.owner.GetSettingAsync(this.request).GetAwaiter();
@@ -216,265 +216,265 @@ namespace CloudStorage {
       {
         // The three Account options are answered only when a() holds. Otherwise they fall through
         // every check and reach the request paths in Advance.
-        if (this.request.H("AccountHomeNamespace") && this.request.a())
+        if (this.request.Matches("AccountHomeNamespace") && this.request.IsQuery())
         {
           value = this.owner.requestContext.e();
           return true;
         }
-        if (this.request.H("AccountHomePath") && this.request.a())
+        if (this.request.Matches("AccountHomePath") && this.request.IsQuery())
         {
           value = this.owner.requestContext.T();
           return true;
         }
-        if (this.request.H("AccountRootNamespace") && this.request.a())
+        if (this.request.Matches("AccountRootNamespace") && this.request.IsQuery())
         {
           value = this.owner.requestContext.I();
           return true;
         }
-        if (this.request.H("AllowCopySharedFolders"))
+        if (this.request.Matches("AllowCopySharedFolders"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowCopySharedFolders ? "True" : "False";
             return true;
           }
-          this.owner.allowCopySharedFolders = this.request.T();
+          this.owner.allowCopySharedFolders = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("AllowFolderDownloads"))
+        if (this.request.Matches("AllowFolderDownloads"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowFolderDownloads ? "True" : "False";
             return true;
           }
-          this.owner.allowFolderDownloads = this.request.T();
+          this.owner.allowFolderDownloads = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("AllowOwnershipTransfers"))
+        if (this.request.Matches("AllowOwnershipTransfers"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.allowOwnershipTransfers ? "True" : "False";
             return true;
           }
-          this.owner.allowOwnershipTransfers = this.request.T();
+          this.owner.allowOwnershipTransfers = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("ClientModifiedTime"))
+        if (this.request.Matches("ClientModifiedTime"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.clientModifiedTime.GetText();
             return true;
           }
-          this.owner.clientModifiedTime.Set(this.request.U());
+          this.owner.clientModifiedTime.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkExpiration"))
+        if (this.request.Matches("CreateLinkExpiration"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.createLinkExpiration.GetText();
             return true;
           }
           // CreateShareLink later sends this buffer as the expires field.
-          this.owner.createLinkExpiration.Set(this.request.U());
+          this.owner.createLinkExpiration.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkPassword"))
+        if (this.request.Matches("CreateLinkPassword"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.createLinkPassword.GetText();
             return true;
           }
           // CreateShareLink sends this buffer as link_password, but only when createLinkVisibility
           // is 2.
-          this.owner.createLinkPassword.Set(this.request.U());
+          this.owner.createLinkPassword.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("CreateLinkVisibility"))
+        if (this.request.Matches("CreateLinkVisibility"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             // Integer options come back as decimal text. A matched option never returns null to
             // the caller.
             value = this.owner.GetCreateLinkVisibility().ToString() ?? "";
             return true;
           }
-          this.owner.SetCreateLinkVisibility(this.request.J());
+          this.owner.SetCreateLinkVisibility(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("DateFormat"))
+        if (this.request.Matches("DateFormat"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.dateFormat.GetText();
             return true;
           }
-          this.owner.dateFormat.Set(this.request.U());
+          this.owner.dateFormat.Set(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("IfRevision"))
+        if (this.request.Matches("IfRevision"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetRevisionId();
             return true;
           }
-          this.owner.SetRevisionId(this.request.U());
+          this.owner.SetRevisionId(this.request.GetValue());
           value = "";
           return true;
         }
-        if (this.request.H("IncludeDeleted"))
+        if (this.request.Matches("IncludeDeleted"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.isSecure ? "True" : "False";
             return true;
           }
-          this.owner.isSecure = this.request.T();
+          this.owner.isSecure = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("IncludeMounted"))
+        if (this.request.Matches("IncludeMounted"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.includeMounted ? "True" : "False";
             return true;
           }
-          this.owner.includeMounted = this.request.T();
+          this.owner.includeMounted = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("ListRevisionsMode"))
+        if (this.request.Matches("ListRevisionsMode"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetListRevisionsMode().ToString() ?? "";
             return true;
           }
-          this.owner.SetListRevisionsMode(this.request.J());
+          this.owner.SetListRevisionsMode(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxResults"))
+        if (this.request.Matches("MaxResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxResults(this.request.J());
+          this.owner.SetMaxResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxRevisionResults"))
+        if (this.request.Matches("MaxRevisionResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxRevisionResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxRevisionResults(this.request.J());
+          this.owner.SetMaxRevisionResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MaxSearchResults"))
+        if (this.request.Matches("MaxSearchResults"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetMaxSearchResults().ToString() ?? "";
             return true;
           }
-          this.owner.SetMaxSearchResults(this.request.J());
+          this.owner.SetMaxSearchResults(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("MuteFileUploads"))
+        if (this.request.Matches("MuteFileUploads"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.muteFileUploads ? "True" : "False";
             return true;
           }
-          this.owner.muteFileUploads = this.request.T();
+          this.owner.muteFileUploads = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("PermanentlyDelete"))
+        if (this.request.Matches("PermanentlyDelete"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.permanentlyDelete ? "True" : "False";
             return true;
           }
-          this.owner.permanentlyDelete = this.request.T();
+          this.owner.permanentlyDelete = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("RecurseSubfolders"))
+        if (this.request.Matches("RecurseSubfolders"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.recurseSubfolders ? "True" : "False";
             return true;
           }
-          this.owner.recurseSubfolders = this.request.T();
+          this.owner.recurseSubfolders = this.request.GetBool();
           value = "";
           return true;
         }
-        if (this.request.H("RenameIfExists"))
+        if (this.request.Matches("RenameIfExists"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.IsIncludeDeleted() ? "True" : "False";
             return true;
           }
-          this.owner.SetIncludeDeleted(this.request.T());
+          this.owner.SetIncludeDeleted(this.request.GetBool());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailFormat"))
+        if (this.request.Matches("ThumbnailFormat"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailFormat().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailFormat(this.request.J());
+          this.owner.SetThumbnailFormat(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailMode"))
+        if (this.request.Matches("ThumbnailMode"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailMode().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailMode(this.request.J());
+          this.owner.SetThumbnailMode(this.request.GetInt());
           value = "";
           return true;
         }
-        if (this.request.H("ThumbnailSize"))
+        if (this.request.Matches("ThumbnailSize"))
         {
-          if (this.request.a())
+          if (this.request.IsQuery())
           {
             value = this.owner.GetThumbnailSize().ToString() ?? "";
             return true;
           }
-          this.owner.SetThumbnailSize(this.request.J());
+          this.owner.SetThumbnailSize(this.request.GetInt());
           value = "";
           return true;
         }
@@ -608,8 +608,8 @@ namespace CloudStorage {
             this.state = -1;
           }
           pending.GetResult();
-          ((ClientBase)this.owner).v("/json/metadata/id");
-          result = this.owner.I();
+          ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+          result = this.owner.GetResponseText();
         }
         catch (System.Exception ex)
         {
@@ -694,8 +694,8 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).v("/json/metadata/id");
-        result = this.owner.I();
+        ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+        result = this.owner.GetResponseText();
         return true;
       }
 
@@ -714,17 +714,17 @@ namespace CloudStorage {
             return this.owner.BuildRequestAsync(this.pathRequest);
           case 1:
             ((ClientBase)this.owner).K();
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 2:
-            return this.owner.i("path", this.pathRequest.GetText());
+            return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
             return ((ClientBase)this.owner).R("autorename", this.owner.includeDeleted);
           case 4:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.dud.r());
+            return this.owner.SendCommandAsync("https://api.dropboxapi.com/2/files/create_folder_v2", 2, this.owner.JsonBody.ToJson());
         }
       }
 
@@ -791,8 +791,8 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).v("/json/url");
-        result = this.owner.I();
+        ((ClientBase)this.owner).SelectPath("/json/url");
+        result = this.owner.GetResponseText();
         return true;
       }
 
@@ -811,18 +811,18 @@ namespace CloudStorage {
             // any body step, so error 202 leaves nothing sent.
             if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
             ((ClientBase)this.owner).K();
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 1:
-            return this.owner.i("path", this.linkRequest.GetText());
+            return this.owner.WriteJsonStringAsync("path", this.linkRequest.GetText());
           case 2:
-            return this.owner.dud.W("settings");
+            return this.owner.JsonBody.WriteNameAsync("settings");
           case 3:
-            return this.owner.dud.Lq();
+            return this.owner.JsonBody.BeginObjectAsync();
           case 4:
             // linkRequest is reused. Its path is consumed in step 1, and steps 4 and 5 refill it
             // before it is read again.
             this.owner.WriteSharingPolicy(this.owner.createLinkVisibility, this.linkRequest);
-            return this.owner.i("requested_visibility", this.linkRequest.GetText());
+            return this.owner.WriteJsonStringAsync("requested_visibility", this.linkRequest.GetText());
           case 5:
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.
@@ -831,11 +831,11 @@ namespace CloudStorage {
           case 6:
             return this.owner.f("expires", this.owner.createLinkExpiration.GetText(), 2);
           case 7:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           case 8:
-            return this.owner.dud.LE();
+            return this.owner.JsonBody.EndObjectAsync();
           default:
-            return this.owner.T("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.dud.r());
+            return this.owner.SendCommandAsync("https://api.dropboxapi.com/2/sharing/create_shared_link_with_settings", 2, this.owner.JsonBody.ToJson());
         }
       }
 

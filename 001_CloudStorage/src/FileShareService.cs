@@ -57,7 +57,7 @@ namespace CloudStorage {
 	queryParams.Clear();
 	rangeList.Clear();
 	entries.Clear();
-	contentBytes.l();
+	contentBytes.Reset();
 	marker.Clear();
 	shareName.Clear();
 	sharedAccessSignature.Clear();
@@ -135,10 +135,10 @@ namespace CloudStorage {
 	return rangeList;
 }
  public byte[] GetContentBytes()  {
-	return contentBytes.b();
+	return contentBytes.GetBytes();
 }
  public void SetContentBytes(byte[] value)  {
-	contentBytes.I(value);
+	contentBytes.Load(value);
 }
  public string GetMarker()  {
 	return marker.GetText();
@@ -190,61 +190,61 @@ namespace CloudStorage {
  /// return an empty string. Unknown names go to the base class.
  /// </summary>
  protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest ctx)  {
-	if (ctx.H("APIVersion") && ctx.a())
+	if (ctx.Matches("APIVersion") && ctx.IsQuery())
 		return "2018-03-28";
-	else if (ctx.H("CopyId") && ctx.a())
+	else if (ctx.Matches("CopyId") && ctx.IsQuery())
 		return copyId.GetText();
-	else if (ctx.H("CopyProgress") && ctx.a())
+	else if (ctx.Matches("CopyProgress") && ctx.IsQuery())
 		return copyProgress.GetText();
-	else if (ctx.H("CopyStatus") && ctx.a())
+	else if (ctx.Matches("CopyStatus") && ctx.IsQuery())
 		return copyStatus.GetText();
-	else if (ctx.H("CopyStatusDesc") && ctx.a())
+	else if (ctx.Matches("CopyStatusDesc") && ctx.IsQuery())
 		return copyStatusDescription.GetText();
-	else if (ctx.H("CreateShareQuota")) {
-		if (ctx.a())
+	else if (ctx.Matches("CreateShareQuota")) {
+		if (ctx.IsQuery())
 			return createShareQuota.ToString() ?? "";
 		else
-			createShareQuota = ctx.J();
+			createShareQuota = ctx.GetInt();
 	}
-	else if (ctx.H("DeleteShareSnapshots")) {
-		if (ctx.a())
+	else if (ctx.Matches("DeleteShareSnapshots")) {
+		if (ctx.IsQuery())
 			return deleteShareSnapshots ? "True" : "False";
 		else
-			deleteShareSnapshots = ctx.T();
+			deleteShareSnapshots = ctx.GetBool();
 	}
-	else if (ctx.H("Endpoint")) {
-		if (ctx.a())
+	else if (ctx.Matches("Endpoint")) {
+		if (ctx.IsQuery())
 			return GetEndpointSuffix();
 		else
-			SetEndpointSuffix(ctx.U());
+			SetEndpointSuffix(ctx.GetValue());
 	}
-	else if (ctx.H("FragmentSize") && !ctx.a())
+	else if (ctx.Matches("FragmentSize") && !ctx.IsQuery())
 		return "";
-	else if (ctx.H("LastStringToSign") && ctx.a())
+	else if (ctx.Matches("LastStringToSign") && ctx.IsQuery())
 		return signer.r();
-	else if (ctx.H("MaxResults")) {
-		if (ctx.a())
+	else if (ctx.Matches("MaxResults")) {
+		if (ctx.IsQuery())
 			return GetMaxResults().ToString() ?? "";
 		else
-			SetMaxResults(ctx.J());
+			SetMaxResults(ctx.GetInt());
 	}
-	else if (ctx.H("SendMetadata")) {
-		if (ctx.a())
+	else if (ctx.Matches("SendMetadata")) {
+		if (ctx.IsQuery())
 			return sendMetadata ? "True" : "False";
 		else
-			sendMetadata = ctx.T();
+			sendMetadata = ctx.GetBool();
 	}
-	else if (ctx.H("SendMetadataOnCopy")) {
-		if (ctx.a())
+	else if (ctx.Matches("SendMetadataOnCopy")) {
+		if (ctx.IsQuery())
 			return sendMetadataOnCopy ? "True" : "False";
 		else
-			sendMetadataOnCopy = ctx.T();
+			sendMetadataOnCopy = ctx.GetBool();
 	}
-	else if (ctx.H("SharedAccessSignature")) {
-		if (ctx.a())
+	else if (ctx.Matches("SharedAccessSignature")) {
+		if (ctx.IsQuery())
 			return sharedAccessSignature.GetText();
 		else
-			sharedAccessSignature.Set(ctx.U());
+			sharedAccessSignature.Set(ctx.GetValue());
 	}
 	else
 		return await base.ExecuteBaseRequestAsync(ctx);
@@ -436,7 +436,7 @@ namespace CloudStorage {
 	CheckNotEmpty(accountName.GetText(), "The Account property must be set before calling this method.");
 	CheckNotEmpty(accessKey.GetText(), "The AccessKey property must be set before calling this method.");
 	h = FindHeaderIndex(queryParams, "si");
-	if (h < 0 || GetLength(((QueryParam)queryParams[h]).I()) == 0) {
+	if (h < 0 || GetLength(((QueryParam)queryParams[h]).GetValue()) == 0) {
 		CheckNotEmpty(permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 		CheckNotEmpty(expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 	}
@@ -763,9 +763,9 @@ namespace CloudStorage {
 		path.Set(directory);
 		path.Append('/');
 		U("/EnumerationResults/Entries", i, "/Name");
-		path.Append(I());
+		path.Append(GetNodeText());
 		FileEntry entry = new FileEntry();
-		entry.I(I());
+		entry.I(GetNodeText());
 		entry.x(path.GetText());
 		entry.S(share);
 		entry.e(type);
@@ -791,11 +791,11 @@ namespace CloudStorage {
 	for (int i = 1; !(i > count); i++) {
 		ShareEntry share = new ShareEntry();
 		U("/EnumerationResults/Shares", i, "/Properties/Etag");
-		share.C(I());
+		share.C(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Properties/Last-Modified");
-		share.l(I());
+		share.l(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Name");
-		share.v(I());
+		share.v(GetNodeText());
 		U("/EnumerationResults/Shares", i, "/Properties/Quota");
 		share.I(g());
 		shares.Add(share);
@@ -808,7 +808,7 @@ namespace CloudStorage {
 	bool gzip, update;
 
 	headerValue = new TextBuffer2();
-	count = source != null ? source.r() : GetUploadSize(contentBytes);
+	count = source != null ? source.GetLength() : GetUploadSize(contentBytes);
 	last = count;
 	// Decrement only when there is data, so last is never below offset.
 	if (last > 0) --last;
@@ -826,7 +826,7 @@ namespace CloudStorage {
 			update = await CanSkipUploadAsync("");
 			gzip = update;
 			if (gzip) {
-				await SendChunkAsync(url,5,contentBytes.b(),contentBytes.r(),false);
+				await SendChunkAsync(url,5,contentBytes.GetBytes(),contentBytes.GetLength(),false);
 			}
 			else {
 				signer.n(count);
@@ -834,7 +834,7 @@ namespace CloudStorage {
 			}
 		}
 		else {
-			await SendChunkAsync(url,5,source.b(),source.r(),false);
+			await SendChunkAsync(url,5,source.GetBytes(),source.GetLength(),false);
 		}
 	}
 	finally {
@@ -885,7 +885,7 @@ namespace CloudStorage {
  /// </summary>
  protected internal override async System.Threading.Tasks.Task SendFragmentAsync(ByteBuffer2 small, long offset)  {
 	await WriteRangeAsync(uploadUrl.GetText(), StartByte, small);
-	StartByte += small.r();
+	StartByte += small.GetLength();
 }
  protected internal override async System.Threading.Tasks.Task SendChunkAsync(string url, int dimension, byte[] buffer, int bytes, bool position)  {
 	TextBuffer2 u;
@@ -947,11 +947,11 @@ namespace CloudStorage {
 	i = 0;
 	while (i < queryParams.Count) {
 		entry = (QueryParam)queryParams[i];
-		if (exclude && ContainsHeader(AdditionalHeaders, entry.x())) {
+		if (exclude && ContainsHeader(AdditionalHeaders, entry.GetName())) {
 			i = i + 1;
 			continue;
 		}
-		AddHeader(entry.x(), entry.I());
+		AddHeader(entry.GetName(), entry.GetValue());
 		i = i + 1;
 	}
 }
@@ -976,7 +976,7 @@ namespace CloudStorage {
 	builder.Trim();
 	for (i = 0; i < queryParams.Count; i++) {
 		entry = (QueryParam)queryParams[i];
-		AddHeader(entry.x(), entry.I());
+		AddHeader(entry.GetName(), entry.GetValue());
 	}
 	p = builder.IndexOf('?');
 	if (p > -1) {
@@ -986,8 +986,8 @@ namespace CloudStorage {
 		pair = new TextBuffer2();
 		tempMetaData = new TextBuffer2();
 		i2 = 0;
-		while (i2 < collection.U()) {
-			pair.Set(collection.U(i2));
+		while (i2 < collection.Count()) {
+			pair.Set(collection.Get(i2));
 			i3 = pair.IndexOf('=');
 			// i3 >= length-1 means "=" is the last character, so the value is empty.
 			if (i3 < 0 || i3 >= pair.Length() - 1) {
@@ -1005,9 +1005,9 @@ namespace CloudStorage {
 	for (i3 = 0; (i3) < (AdditionalHeaders.Count); i3++) {
 		entry = (QueryParam)AdditionalHeaders[i3];
 		builder.Append(i3 > 0 ? '&' : '?');
-		builder.AppendUrlEncoded(entry.x());
+		builder.AppendUrlEncoded(entry.GetName());
 		builder.Append('=');
-		builder.AppendUrlEncoded(entry.I());
+		builder.AppendUrlEncoded(entry.GetValue());
 	}
 }
  /// <summary>
@@ -1028,17 +1028,17 @@ namespace CloudStorage {
 		int p = h.IndexOf(':');
 		if (!(p < 0)) {
 			pair = new Header();
-			pair.C(h.GetText(),p);
+			pair.SetFromLine(h.GetText(),p);
 			h.RemoveStart(p+1);
 			h.Trim();
-			pair.e(h.GetText());
+			pair.SetValue(h.GetText());
 			ico.Add(pair);
 		}
 		else
 			if (pair != null) {
 				h.Trim();
-				pair.l(" ");
-				pair.l(h.GetText());
+				pair.AppendValue(" ");
+				pair.AppendValue(h.GetText());
 			}
 	}
 }
@@ -1059,9 +1059,9 @@ namespace CloudStorage {
 	headers = new TextBuffer2();
 	for (i = 0; (i) < (ico.Count); i++) {
 		entry = (QueryParam)ico[i];
-		headers.Append(entry.x());
+		headers.Append(entry.GetName());
 		headers.Append(": ");
-		headers.Append(entry.I());
+		headers.Append(entry.GetValue());
 		headers.Append("\r\n");
 	}
 	base.SetOtherHeaders(headers.GetText());
@@ -1105,19 +1105,19 @@ namespace CloudStorage {
 		iev.p(message.GetText());
 		await iev.b();
 		U("/Error/Code");
-		small.Format("Server Error [%s]", I());
+		small.Format("Server Error [%s]", GetNodeText());
 		if (await T("/Error/Message")) {
 			small.Append(": ");
-			small.Append(I());
+			small.Append(GetNodeText());
 		}
 		if (await T("/Error/Reason")) {
 			small.Append(" (Reason: ");
-			small.Append(I());
+			small.Append(GetNodeText());
 			small.Append(')');
 		}
 		if (await T("/Error/HeaderName")) {
 			small.Append(" (HeaderName: ");
-			small.Append(I());
+			small.Append(GetNodeText());
 			small.Append(')');
 		}
 	}

@@ -38,7 +38,7 @@ namespace CloudStorage
 			vaults.Clear();
 			notificationConfig.K();
 			requestId.Clear();
-			requestData.l();
+			requestData.Reset();
 			responseText.Clear();
 			vaultMarker.Clear();
 			jobMarker.Clear();
@@ -76,11 +76,11 @@ namespace CloudStorage
 		}
 		public byte[] GetAutoClose()
 		{
-			return requestData.b();
+			return requestData.GetBytes();
 		}
 		public void SetData(byte[] value)
 		{
-			requestData.I(value);
+			requestData.Load(value);
 		}
 		public string GetUrl()
 		{
@@ -216,190 +216,190 @@ namespace CloudStorage
 		protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest request)
 		{
 			string result;
-			if (request.H("RequestId") && request.a())
+			if (request.Matches("RequestId") && request.IsQuery())
 			{
 				result = requestId.GetText();
 			}
-			else if (request.H("LocationURI") && request.a())
+			else if (request.Matches("LocationURI") && request.IsQuery())
 			{
 				result = locationUri.GetText();
 			}
-			else if (request.H("IsVaultPaged") && request.a())
+			else if (request.Matches("IsVaultPaged") && request.IsQuery())
 			{
 				result = HasMoreVaults() ? "True" : "False";
 			}
-			else if (request.H("IsJobPaged") && request.a())
+			else if (request.Matches("IsJobPaged") && request.IsQuery())
 			{
 				result = HasMoreJobs() ? "True" : "False";
 			}
-			else if (request.H("IsPartPaged") && request.a())
+			else if (request.Matches("IsPartPaged") && request.IsQuery())
 			{
 				result = HasMoreParts() ? "True" : "False";
 			}
-			else if (request.H("IsMultipartUploadPaged") && request.a())
+			else if (request.Matches("IsMultipartUploadPaged") && request.IsQuery())
 			{
 				result = HasMoreUploads() ? "True" : "False";
 			}
-			else if (request.H("MaxListVaultResults"))
+			else if (request.Matches("MaxListVaultResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxVaultResults.ToString() ?? "";
 				}
 				else
 				{
-					maxVaultResults = request.J();
+					maxVaultResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListJobResults"))
+			else if (request.Matches("MaxListJobResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxJobResults.ToString() ?? "";
 				}
 				else
 				{
-					maxJobResults = request.J();
+					maxJobResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListPartResults"))
+			else if (request.Matches("MaxListPartResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxPartResults.ToString() ?? "";
 				}
 				else
 				{
-					maxPartResults = request.J();
+					maxPartResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("MaxListMultipartUploadResults"))
+			else if (request.Matches("MaxListMultipartUploadResults"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = maxUploadResults.ToString() ?? "";
 				}
 				else
 				{
-					maxUploadResults = request.J();
+					maxUploadResults = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobRetrievalByteRange"))
+			else if (request.Matches("JobRetrievalByteRange"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = retrievalByteRange.GetText();
 				}
 				else
 				{
-					retrievalByteRange.Set(request.U());
+					retrievalByteRange.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobOutputByteRange"))
+			else if (request.Matches("JobOutputByteRange"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = outputByteRange.GetText();
 				}
 				else
 				{
-					outputByteRange.Set(request.U());
+					outputByteRange.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobDescription"))
+			else if (request.Matches("JobDescription"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobDescription.GetText();
 				}
 				else
 				{
-					jobDescription.Set(request.U());
+					jobDescription.Set(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("JobInventoryFormat"))
+			else if (request.Matches("JobInventoryFormat"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobInventoryFormat.ToString() ?? "";
 				}
 				else
 				{
-					jobInventoryFormat = request.J();
+					jobInventoryFormat = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("PartSize"))
+			else if (request.Matches("PartSize"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = partSize.ToString() ?? "";
 				}
 				else
 				{
-					partSize = request.J();
+					partSize = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobCompletionFilter"))
+			else if (request.Matches("JobCompletionFilter"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobCompletionFilter.ToString() ?? "";
 				}
 				else
 				{
-					jobCompletionFilter = request.J();
+					jobCompletionFilter = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("JobStatusFilter"))
+			else if (request.Matches("JobStatusFilter"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = jobStatusFilter.ToString() ?? "";
 				}
 				else
 				{
-					jobStatusFilter = request.J();
+					jobStatusFilter = request.GetInt();
 					result = "";
 				}
 			}
-			else if (request.H("URL"))
+			else if (request.Matches("URL"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = GetUrl();
 				}
 				else
 				{
-					SetEncryptionKey(request.U());
+					SetEncryptionKey(request.GetValue());
 					result = "";
 				}
 			}
-			else if (request.H("RawRequest") || request.H("FullRequest"))
+			else if (request.Matches("RawRequest") || request.Matches("FullRequest"))
 			{
 				if (!eG())
 					throw new ApiException(602, "You must set TransferredRequest to On first.");
-				if (request.a())
+				if (request.IsQuery())
 				{
-					result = StringUtil2.VY(c) + StringUtil2.VY(fqq.M());
+					result = StringUtil2.GetString(c) + StringUtil2.GetString(fqq.ToArray());
 				}
 				else
 				{
 					result = "";
 				}
 			}
-			else if (request.H("RawResponse") || request.H("FullResponse"))
+			else if (request.Matches("RawResponse") || request.Matches("FullResponse"))
 			{
-				if (request.a())
+				if (request.IsQuery())
 				{
 					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.Vm(tb());
 				}
@@ -408,11 +408,11 @@ namespace CloudStorage
 					result = "";
 				}
 			}
-			else if (request.H("LastCanonicalRequest") && request.a())
+			else if (request.Matches("LastCanonicalRequest") && request.IsQuery())
 			{
 				result = signer.M();
 			}
-			else if (request.H("LastStringToSign") && request.a())
+			else if (request.Matches("LastStringToSign") && request.IsQuery())
 			{
 				result = signer.H();
 			}
@@ -501,7 +501,7 @@ namespace CloudStorage
 			// Output is streamed to a file or stream when one is configured, and the transfer is
 			// always finished even if the request fails.
 			BeginTransfer(true);
-			requestData.l();
+			requestData.Reset();
 			try
 			{
 				await SendRequestAsync();
@@ -530,13 +530,13 @@ namespace CloudStorage
 					}
 					else
 					{
-						requestData.l();
+						requestData.Reset();
 					}
 				}
 			}
 			if (DownloadTempFile.Length() > 0)
 			{
-				requestData.l();
+				requestData.Reset();
 				responseText.Clear();
 				// The downloaded temporary file is read back into the data buffer and then
 				// deleted.
@@ -602,7 +602,7 @@ namespace CloudStorage
 			archiveSize = 0;
 			// Starting a multipart upload resets the running size and part hashes that later
 			// UploadPart calls fill.
-			partHashes.Y();
+			partHashes.Clear();
 			vaultName.Set(vault);
 			archiveDescription.Set(description);
 			ValidateVaultName(vault);
@@ -646,9 +646,9 @@ namespace CloudStorage
 		private void ComputeArchiveTreeHash(TextBuffer2 result)
 		{
 			TextBuffer2 hashes = new TextBuffer2();
-			for (int index = 0; index < partHashes.U(); index++)
+			for (int index = 0; index < partHashes.Count(); index++)
 			{
-				hashes.Append(partHashes.U(index), partHashes.r(index));
+				hashes.Append(partHashes.Get(index), partHashes.GetItemLength(index));
 			}
 			CombineTreeHashes(hashes, result, true);
 		}
@@ -734,7 +734,7 @@ namespace CloudStorage
 			if (parts.Count == 0)
 				return;
 			archiveSize = 0;
-			partHashes.Y();
+			partHashes.Clear();
 			for (int index = 0; index < parts.Count; index++)
 			{
 				PartInfo part = (PartInfo)parts[index];
@@ -745,7 +745,7 @@ namespace CloudStorage
 				// Part hashes arrive as hex and are turned back into raw bytes before being
 				// combined.
 				SignatureBuilder.U(hexHash, hash);
-				partHashes.C(hash.GetText(), hash.Length());
+				partHashes.AddItem(hash.GetText(), hash.Length());
 			}
 		}
 		private void CheckSnsTopic()
@@ -1035,7 +1035,7 @@ namespace CloudStorage
 				itemPath.Append(']');
 				itemPath.Append('/');
 				ReadPath(itemPath.GetText(), result);
-				values.b(result.GetText());
+				values.Add(result.GetText());
 			}
 
 			TextBuffer2 joined = new TextBuffer2();
@@ -1190,7 +1190,7 @@ namespace CloudStorage
 					// Data is copied in 64 KiB reads until the stream reports zero.
 					byte[] buffer = new byte[65536];
 					int read;
-					while ((read = await stream.uy(buffer)) > 0)
+					while ((read = await stream.ReadAsync(buffer)) > 0)
 					{
 						output.AppendBytes(buffer, read);
 					}
@@ -1203,7 +1203,7 @@ namespace CloudStorage
 				if (ownsStream && stream != null)
 				{
 					try {
-						stream.uy();
+						stream.CloseStream();
 					}	catch (System.Exception) {
 					}
 				}
@@ -1262,17 +1262,17 @@ namespace CloudStorage
 				if (colon >= 0)
 				{
 					header = new Header();
-					header.C(value.GetText(), colon);
+					header.SetFromLine(value.GetText(), colon);
 					value.RemoveStart(colon + 1);
 					value.Trim();
-					header.e(value.GetText());
+					header.SetValue(value.GetText());
 					ico.Add(header);
 				}
 				else if (header != null)
 				{
 					value.Trim();
-					header.l(" ");
-					header.l(value.GetText());
+					header.AppendValue(" ");
+					header.AppendValue(value.GetText());
 				}
 			}
 		}
@@ -1309,9 +1309,9 @@ namespace CloudStorage
 			for (int index = 0; index < ico.Count; index++)
 			{
 				header = (QueryParam)ico[index];
-				headers.Append(header.x());
+				headers.Append(header.GetName());
 				headers.Append(": ");
-				headers.Append(header.I());
+				headers.Append(header.GetValue());
 				headers.Append("\r\n");
 			}
 			base.SetOtherHeaders(headers.GetText());
@@ -1383,7 +1383,7 @@ namespace CloudStorage
 				ComputeTreeHash(body, partHash, false);
 				// Each part's raw (not hex) tree hash is kept so the complete call can combine
 				// them into the archive tree hash without rereading data.
-				partHashes.C(partHash.GetText(), partHash.Length());
+				partHashes.AddItem(partHash.GetText(), partHash.Length());
 				SignatureBuilder.I(partHash, hash);
 				AddRequestHeader("x-amz-sha256-tree-hash", hash.GetText());
 				// The partHash buffer is reused for the Content-Range text only after its raw hash
@@ -1420,9 +1420,9 @@ namespace CloudStorage
 				path.KeepRange(0, queryIndex);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
-				for (int index = 0; index < pairs.U(); index++)
+				for (int index = 0; index < pairs.Count(); index++)
 				{
-					name.Set(pairs.U(index));
+					name.Set(pairs.Get(index));
 					int equals = name.IndexOf('=');
 					if (equals > 0 && equals < name.Length() - 1)
 					{
@@ -1518,9 +1518,9 @@ namespace CloudStorage
 			{
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				path.Append(index > 0 ? '&' : '?');
-				path.AppendUrlEncoded(param.x());
+				path.AppendUrlEncoded(param.GetName());
 				path.Append('=');
-				path.AppendUrlEncoded(param.I());
+				path.AppendUrlEncoded(param.GetValue());
 			}
 		}
 		private async System.Threading.Tasks.Task UploadDataAsync(TextBuffer2 body)
@@ -1548,7 +1548,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				body.AppendBytes(requestData.b());
+				body.AppendBytes(requestData.GetBytes());
 			}
 			BeginNestedProgress(body.Length());
 		}
@@ -1717,7 +1717,7 @@ namespace CloudStorage
 				else
 				{
 					ReadResponseText(responseText);
-					requestData.l();
+					requestData.Reset();
 				}
 				break;
 			case 13:

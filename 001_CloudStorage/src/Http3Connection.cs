@@ -163,14 +163,14 @@ namespace CloudStorage
             headers.Add(":authority");
             headers.Add(sender.eb() + ":" + sender.eL());
             var text = await sender.p(method, false);
-            var array = StringUtil2.mf(text, "\r\n");
+            var array = StringUtil2.Split(text, "\r\n");
             for (int index = 0; index < array.Length; index++) {
                 var text2 = array[index];
                 var num2 = text2.IndexOf(":", StringComparison.Ordinal);
                 if (num2 >= 0) {
-                    var text3 = StringUtil2.K(text2, 0, num2).Trim();
-                    var text4 = StringUtil2.md(text2, num2 + 1).Trim();
-                    if (!StringUtil2.my(text3, "Host") && !StringUtil2.my(text3, "Connection")) {
+                    var text3 = StringUtil2.Substring(text2, 0, num2).Trim();
+                    var text4 = StringUtil2.SubstringFrom(text2, num2 + 1).Trim();
+                    if (!StringUtil2.EqualsIgnoreCase(text3, "Host") && !StringUtil2.EqualsIgnoreCase(text3, "Connection")) {
                         headers.Add(text3);
                         headers.Add(text4);
                     }
@@ -195,15 +195,15 @@ namespace CloudStorage
             var headerBlock = new ByteReader();
             var encoderInstructions = new ByteReader();
             qpack.g(headers, encoderInstructions, headerBlock);
-            if (encoderInstructions.v() > 0) {
-                await gbs.E(ourEncoderStreamId, encoderInstructions.l(), 0, encoderInstructions.v());
+            if (encoderInstructions.GetLength() > 0) {
+                await gbs.E(ourEncoderStreamId, encoderInstructions.ToArray(), 0, encoderInstructions.GetLength());
             }
             var headersFrame = new HeadersFrame();
-            headersFrame.v(headerBlock.l());
+            headersFrame.v(headerBlock.ToArray());
             WriteLog(3, "==> stream id: " + streamId + ", frame: " + headersFrame, "Frame");
             var buffer = new PacketBuffer2();
             headersFrame.dm(buffer);
-            await gbs.C(streamId, buffer.l(), 0, buffer.v(), endStream);
+            await gbs.C(streamId, buffer.ToArray(), 0, buffer.GetLength(), endStream);
         }
 
         public async Task SendBodyAsync(long streamId, IAuthMethod body, bool closeBody)
@@ -218,20 +218,20 @@ namespace CloudStorage
                     // exact multiple of the chunk size never has FIN set here.
                     var chunk = new byte[5242880];
                     int length;
-                    while ((length = await body.M(chunk, 0, chunk.Length)) > 0) {
+                    while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
                             sender.pJ(StringUtil2.Vm(StringUtil2.v(8, chunk, 0, length, true)), "RequestBody");
                         }
                         var dataFrame = new DataFrame();
                         // A full chunk is sent as it is. A short chunk is first copied down to its
                         // real length.
-                        dataFrame.S(length == chunk.Length ? chunk : StringUtil2.U(chunk, 0, length));
+                        dataFrame.S(length == chunk.Length ? chunk : StringUtil2.Copy(chunk, 0, length));
                         await SendFrameAsync(streamId, dataFrame, -1, length < chunk.Length);
                     }
                 }
                 catch (Exception ex)
                 {
-                    throw new ApiException(ex, 151, "Failed to send body: " + ApiException.b(ex));
+                    throw new ApiException(ex, 151, "Failed to send body: " + ApiException.ErrorMessage(ex));
                 }
             }
             finally
@@ -242,7 +242,7 @@ namespace CloudStorage
                     // error.
                     try
                     {
-                        body.uy();
+                        body.CloseStream();
                     }
                     catch (IOException)
                     {
@@ -299,7 +299,7 @@ namespace CloudStorage
             // A negative streamType writes no type prefix. This is used for frames on streams
             // whose type was already written.
             if (streamType >= 0)
-                buffer.q(streamType);
+                buffer.WriteUInt8(streamType);
             var stringBuilder = new StringBuilder();
             for (int index = 0; index < frames.Count; index++)
             {
@@ -311,7 +311,7 @@ namespace CloudStorage
                 }
                 stringBuilder.Append("Sending (StreamId:" + streamId + ", StreamName:" + GetStreamName(streamId) + ")\r\n==> " + frame);
             }
-            await gbs.C(streamId, buffer.l(), 0, buffer.v(), endStream);
+            await gbs.C(streamId, buffer.ToArray(), 0, buffer.GetLength(), endStream);
             WriteLog(3, stringBuilder.ToString(), "Info");
         }
 
@@ -320,10 +320,10 @@ namespace CloudStorage
             var encoding = new PacketBuffer2();
             if (streamType >= 0)
             {
-                encoding.q(streamType);
+                encoding.WriteUInt8(streamType);
             }
             frame.dm(encoding);
-            await gbs.C(streamId, encoding.l(), 0, encoding.v(), endStream);
+            await gbs.C(streamId, encoding.ToArray(), 0, encoding.GetLength(), endStream);
             WriteLog(3, "Sending (StreamId:" + streamId + ", StreamName:" + GetStreamName(streamId) + ")", "Info");
             WriteLog(3, "==> " + frame, "Frame");
         }
@@ -403,12 +403,12 @@ namespace CloudStorage
                             // It is read from a copy that starts at index 1, so the bytes it used
                             // are then taken off offset and length, together with the type byte
                             // removed below.
-                            var pushHeader = new PacketBuffer2(StringUtil2.U(data, 1, data.Length - 1));
+                            var pushHeader = new PacketBuffer2(StringUtil2.Copy(data, 1, data.Length - 1));
                             var pushId = pushHeader.ReadVarInt();
                             CollectionUtil.j(pushStreams, streamId, pushId);
                             WriteLog(3, "Peer Push Stream opened(id=" + streamId + ", push id=" + pushId + ")", "Info");
-                            offset += pushHeader.e();
-                            length -= pushHeader.e();
+                            offset += pushHeader.GetPosition();
+                            length -= pushHeader.GetPosition();
                         }
                         else if (streamType == 2)
                         {
@@ -435,24 +435,24 @@ namespace CloudStorage
                 }
                 // Moves the write position to the end of any leftover bytes, so new data is
                 // appended behind an unfinished frame from an earlier call.
-                buffer.W(buffer.v());
-                buffer.c(data, offset, length);
-                if (buffer.v() == 0)
+                buffer.SetPosition(buffer.GetLength());
+                buffer.Write(data, offset, length);
+                if (buffer.GetLength() == 0)
                 {
                     return;
                 }
                 // Goes back to reading from the start of the combined bytes.
-                buffer.M();
+                buffer.Rewind();
                 if (streamId == this.peerEncoderStreamId)
                 {
                     var decoderInstructions = new PacketBuffer2();
                     qpack.C(buffer, (ByteReader) decoderInstructions);
-                    if (decoderInstructions.v() > 0)
+                    if (decoderInstructions.GetLength() > 0)
                     {
                         // Acknowledgements produced by decoding the peer's encoder instructions go
                         // back on our decoder stream. Our decoder stream must already be open for
                         // this.
-                        await gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                        await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                     }
                 }
                 else if (streamId == peerDecoderStreamId)
@@ -464,7 +464,7 @@ namespace CloudStorage
                     // Frames are parsed until the buffer is empty or only an incomplete frame is
                     // left. A null from dc means a partial frame, which stays buffered for the
                     // next call.
-                    while (buffer.a() > 0)
+                    while (buffer.GetRemaining() > 0)
                     {
                         // A HEADERS frame whose field section needs table entries still to come waits,
                         // with what follows it, until the peer's encoder stream brings them.
@@ -484,8 +484,8 @@ namespace CloudStorage
             }
             catch (Exception ex)
             {
-                WriteLog(1, "Error: " + ApiException.b(ex), "Info");
-                sender.D(ex);
+                WriteLog(1, "Error: " + ApiException.ErrorMessage(ex), "Info");
+                sender.SetPendingError(ex);
             }
         }
 
@@ -513,9 +513,9 @@ namespace CloudStorage
                 // Header blocks are decoded with this stream's ID, so the QPACK context can track
                 // references per request stream.
                 qpack.C(((HeadersFrame) frame).v(), headers, streamId, (ByteReader) decoderInstructions);
-                if (decoderInstructions.v() > 0)
+                if (decoderInstructions.GetLength() > 0)
                 {
-                    await gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                    await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                 }
                 // The request layer needs ":status" before any other header, so it is moved to the
                 // front before the pairs are sent on.
@@ -554,9 +554,9 @@ namespace CloudStorage
                 this.pushHeaders.Clear();
                 var decoderInstructions = new PacketBuffer2();
                 qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, (ByteReader) decoderInstructions);
-                if (decoderInstructions.v() > 0)
+                if (decoderInstructions.GetLength() > 0)
                 {
-                    await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.l(), 0, decoderInstructions.v(), false);
+                    await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
                 }
             }
         }
@@ -583,7 +583,7 @@ namespace CloudStorage
             for (int i = 0; i < headers.Count; i += 2)
             {
                 var name = (string) headers[i];
-                if (StringUtil2.my(name, "content-length"))
+                if (StringUtil2.EqualsIgnoreCase(name, "content-length"))
                 {
                     // A content-length header that appears more than once leaves the last value.
                     // Until one is seen, the value stays at -1, which turns off the byte-count
@@ -607,7 +607,7 @@ namespace CloudStorage
                 return true;
             }
             var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
-            if (buffer != null && buffer.v() > 0)
+            if (buffer != null && buffer.GetLength() > 0)
             {
                 return false;
             }
@@ -670,7 +670,7 @@ namespace CloudStorage
             if (code > 0 && code != 256)
             {
                 var error = new ApiException(code, description);
-                sender.D(error);
+                sender.SetPendingError(error);
             }
             await sender.s(code, description);
         }

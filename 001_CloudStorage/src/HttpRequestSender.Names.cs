@@ -274,10 +274,10 @@ namespace CloudStorage {
 		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
 		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
 		private void G() { ResetCounters(); }
-		protected internal void to() { outputBuffer.x(); }
+		protected internal void to() { outputBuffer.Reset(); }
 		private void ResetResponseState() { FlushBuffer(); }
 		private void SetResponseText(string text) {
-			outputBuffer.x();
+			outputBuffer.Reset();
 			if (!string.IsNullOrEmpty(text)) outputBuffer.J(awn.o(text));
 		}
 
@@ -292,20 +292,20 @@ namespace CloudStorage {
 
 		/// <summary>An error of the response phase goes to the Error event.</summary>
 		protected internal void N(ApiException error) {
-			if (error != null) FireError(error.U(), error.Y());
+			if (error != null) FireError(error.GetCode(), error.GetMessage());
 		}
 		private void RecordError(ApiException error) { N(error); }
-		private void OnParseError(ApiException error) { D(error); }
+		private void OnParseError(ApiException error) { SetPendingError(error); }
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
 		protected internal bool Y() {
-			return fqk.Length > 0 || ggq != null || !StringUtil2.VH(base.k);
+			return fqk.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
 		}
 
 		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
 		private long D() {
 			if (ggq != null) return ggq.uB();
-			if (!StringUtil2.VH(base.k)) {
+			if (!StringUtil2.IsNullOrEmpty(base.k)) {
 				try {
 					return new System.IO.FileInfo(base.k).Length;
 				} catch (IOException) {
@@ -430,9 +430,9 @@ namespace CloudStorage {
 				ownedTarget = new StreamAdapter(file);
 				return ownedTarget;
 			} catch (IOException error) {
-				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.ErrorMessage(error));
 			} catch (UnauthorizedAccessException error) {
-				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot open LocalFile: " + ApiException.ErrorMessage(error));
 			}
 		}
 		private IAuthMethod CreateResponseTarget() { return eC(); }
@@ -446,7 +446,7 @@ namespace CloudStorage {
 				await target.WriteAsync(buffer, offset, count);
 				if (extra != null && extra.Length > 0) await target.WriteAsync(extra, 0, extra.Length);
 			} catch (IOException error) {
-				throw new ApiException(error, 151, "Cannot write response data: " + ApiException.b(error));
+				throw new ApiException(error, 151, "Cannot write response data: " + ApiException.ErrorMessage(error));
 			}
 		}
 		private Task ProcessResponseDataAsync(byte[] buffer, int offset, int count, byte[] extra) { return J(buffer, offset, count, extra); }
@@ -470,10 +470,10 @@ namespace CloudStorage {
 		private void CleanupResponse() { CloseResponseTarget(); }
 		private async Task OnTransferCompleteAsync(ApiException error) {
 			CloseResponseTarget();
-			if (error != null) D(error);
+			if (error != null) SetPendingError(error);
 		}
 		private async Task OnRequestStreamAsync(ApiException error) {
-			if (error != null) D(error);
+			if (error != null) SetPendingError(error);
 		}
 
 		// The names the HTTP/3 session calls.
@@ -519,7 +519,7 @@ namespace CloudStorage {
 		/// <summary>A custom method name for the next request ("" for the action's own).</summary>
 		protected internal void iC(string method) { SetRequestMethod2(method); }
 		/// <summary>The size the response buffer is made ready for.</summary>
-		protected internal void mB(int size) { outputBuffer.e(size); }
+		protected internal void mB(int size) { outputBuffer.EnsureCapacity(size); }
 		/// <summary>TransferredDataLimit: the most response bytes kept (0 no limit).</summary>
 		protected internal void ij(long limit) { SetMaxResponseSize(limit); }
 		/// <summary>The response body's mode: 1 kept in memory, 2 written to the target stream, 0 dropped.</summary>
@@ -557,8 +557,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The response phases that the HTTP/2 request waits for.</summary>
-	internal static class ug {
+	internal static class ResponsePhases {
 		/// <summary>The response is complete.</summary>
-		public const int gbr = 4;
+		public const int Complete = 4;
 	}
 }

@@ -12,7 +12,7 @@ namespace CloudStorage
       {
         string HeaderName = (string)((ObjectList2)Input)[0];
         string HeaderValue = (string)((ObjectList2)Input)[1];
-        byte[] HeaderBytes = StringUtil2.Vf(HeaderName + ":" + HeaderValue);
+        byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
         fqs.l(HeaderBytes).J(CharsetHolder.awe);
         if (frn >= 3) { pJ(StringUtil2.Vm(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
@@ -52,7 +52,7 @@ namespace CloudStorage
               }
               catch (ApiException HeaderError)
               {
-                D(HeaderError);
+                SetPendingError(HeaderError);
                 N(HeaderError);
               }
             }
@@ -99,7 +99,7 @@ namespace CloudStorage
               // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
               // already written and 300 read, only 100 are written. Once the cap is reached, the
               // result is zero or negative and nothing is written.
-              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.H()));
+              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.GetCount()));
             }
             if (WriteLength > 0)
             {
@@ -125,7 +125,7 @@ namespace CloudStorage
             {
               // Setting fol to 0 stops any further body writes after a failed copy.
               fol = 0;
-              D(ReadError);
+              SetPendingError(ReadError);
               N(ReadError);
             }
           }
@@ -227,7 +227,7 @@ namespace CloudStorage
                     }
                     catch (ApiException HeaderError)
                     {
-                      D(HeaderError);
+                      SetPendingError(HeaderError);
                       N(HeaderError);
                     }
                   }
@@ -273,7 +273,7 @@ namespace CloudStorage
                   // ';' is passed to S unchanged.
                   if (Retries > 0)
                   {
-                    ChunkLine = StringUtil2.K(ChunkLine, 0, Retries);
+                    ChunkLine = StringUtil2.Substring(ChunkLine, 0, Retries);
                   }
                   fom = S(ChunkLine, 16);
                   // A zero size switches to state 4. There, each non-empty line is handled as a
@@ -299,15 +299,15 @@ namespace CloudStorage
                   catch (ApiException)
                   {
                   }
-                  D(ChunkError);
+                  SetPendingError(ChunkError);
                 }
               }
               else
               {
                 // An empty chunk-size line reports error 164, and the state is not advanced.
                 ApiException ChunkSizeError = new ApiException(164, "Illegal or missing hexadecimal sequence in chunked-encoding.");
-                FireError(ChunkSizeError.U(), ChunkSizeError.Y());
-                D(ChunkSizeError);
+                FireError(ChunkSizeError.GetCode(), ChunkSizeError.GetMessage());
+                SetPendingError(ChunkSizeError);
                 ChunkSizeError = null;
               }
             }
@@ -397,7 +397,7 @@ namespace CloudStorage
                   if (fqp > 0)
                   {
                     // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
-                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.H()));
+                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.GetCount()));
                   }
                   if (ChunkBytes > 0)
                   {
@@ -424,7 +424,7 @@ namespace CloudStorage
                     // Same as in phase 2: after a failed copy, fol 0 stops further writes for the
                     // rest of the body.
                     fol = 0;
-                    D(CopyError);
+                    SetPendingError(CopyError);
                     N(CopyError);
                   }
                 }
@@ -493,11 +493,11 @@ namespace CloudStorage
             {
               // A mismatch raises an error but does not stop parsing. The state still returns to 2
               // so the next chunk-size line is read.
-              if (!ByteBuffer3.S(fqu, CharsetHolder.awe))
+              if (!ByteBuffer3.BytesEqual(fqu, CharsetHolder.awe))
               {
                 ApiException ChunkError = new ApiException(164, "Malformed encoding found in chunked-encoding.");
-                FireError(ChunkError.U(), ChunkError.Y());
-                D(ChunkError);
+                FireError(ChunkError.GetCode(), ChunkError.GetMessage());
+                SetPendingError(ChunkError);
                 ChunkError = null;
               }
               fok = 2;

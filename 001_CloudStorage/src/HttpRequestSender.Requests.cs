@@ -30,7 +30,7 @@ namespace CloudStorage
 				{
 					IAuthMethod body = ggq;
 					bool shouldDispose = ((ChatSession)this).X;
-					if (body == null && !StringUtil2.VH(((FormUploader)this).k))
+					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
 					{
 						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));
 						shouldDispose = true;
@@ -45,7 +45,7 @@ namespace CloudStorage
 						{
 							try
 							{
-								body.uy();
+								body.CloseStream();
 							}
 							catch (Exception)
 							{
@@ -55,7 +55,7 @@ namespace CloudStorage
 				}
 				catch (Exception compressException)
 				{
-					FireError(305, "Faield to compress the post data: " + ApiException.b(compressException));
+					FireError(305, "Faield to compress the post data: " + ApiException.ErrorMessage(compressException));
 					return null;
 				}
 			}
@@ -101,7 +101,7 @@ namespace CloudStorage
 						string[] schemes = new string[] { fpf };
 						string[] queries = new string[] { acceptHeader };
 						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
-						isRedirect = StringUtil2.my(fox, originalHosts[0]);
+						isRedirect = StringUtil2.EqualsIgnoreCase(fox, originalHosts[0]);
 						break;
 					default:
 						isRedirect = false;
@@ -117,14 +117,14 @@ namespace CloudStorage
 						t(fpe, flags);
 						if (flags[0])
 						{
-							D(null);
+							SetPendingError(null);
 							g(fpe, true);
 							await k();
 						}
 						return flags[0];
 					}
-					D(null);
-					D(new ApiException(310, "There were too many redirects."));
+					SetPendingError(null);
+					SetPendingError(new ApiException(310, "There were too many redirects."));
 					return false;
 				}
 			}
@@ -142,8 +142,8 @@ namespace CloudStorage
 				// reported as error 151.
 				if (maxRedirects != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
 				{
-					D(null);
-					D(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
+					SetPendingError(null);
+					SetPendingError(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
 				}
 			}
 			return false;
@@ -200,7 +200,7 @@ namespace CloudStorage
 					fpe = "";
 					ev = "";
 					foj = 0;
-					fqs.I();
+					fqs.Reset();
 					to();
 					try
 					{
@@ -212,12 +212,12 @@ namespace CloudStorage
 						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
 						{
 							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
-							D(new ApiException(160, errorMessage));
+							SetPendingError(new ApiException(160, errorMessage));
 						}
 						else if (foi != 4 && fpv.Length > 0 && fqv.k.Length == 0)
 						{
 							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
-							D(new ApiException(160, proxyErrorMessage));
+							SetPendingError(new ApiException(160, proxyErrorMessage));
 						}
 						else
 						{
@@ -246,7 +246,7 @@ namespace CloudStorage
 					}
 					catch (ApiException failure)
 					{
-						D(new ApiException((Exception)failure));
+						SetPendingError(new ApiException((Exception)failure));
 					}
 					// When the status is listed in frm and fri is set with ef() at 5, the next
 					// pass uses NTLM and a Negotiate header is dropped.
@@ -262,14 +262,14 @@ namespace CloudStorage
 					if (connectionClose)
 					{
 						MetadataEntry connectionHeader = HeaderParser.p(fqz, "Connection");
-						connectionClose = connectionHeader == null || !StringUtil2.my(connectionHeader.p(), "close");
+						connectionClose = connectionHeader == null || !StringUtil2.EqualsIgnoreCase(connectionHeader.p(), "close");
 					}
 					bool[] flags = new bool[] { !connectionClose };
 					redirected = false;
 					bool needsRetry = false;
 					if (awo != null)
 					{
-						int statusCode = awo.U();
+						int statusCode = awo.GetCode();
 						switch (statusCode)
 						{
 							case 151:
@@ -387,17 +387,17 @@ namespace CloudStorage
 						string spn = ((ChatSession)this).eG();
 						// Falls back to "HTTP/" plus foy when eG gives no SPN.
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
-						if (frk || !StringUtil2.VH(frl.S()))
+						if (frk || !StringUtil2.IsNullOrEmpty(frl.S()))
 						{
 							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
 							// an e value.
-							if (StringUtil2.VH(frl.S()) && StringUtil2.VH(frl.e()))
+							if (StringUtil2.IsNullOrEmpty(frl.S()) && StringUtil2.IsNullOrEmpty(frl.e()))
 							{
 								frl.C(acceptHeader);
 							}
 							frl.x(spn);
 							frl.p(fpf);
-							if (!StringUtil2.VH(bjj))
+							if (!StringUtil2.IsNullOrEmpty(bjj))
 							{
 								frl.b(bjj);
 							}
@@ -407,7 +407,7 @@ namespace CloudStorage
 							}
 							frl.W(true);
 							await frl.cL();
-							fpg = StringUtil2.VY(frl.I());
+							fpg = StringUtil2.GetString(frl.I());
 						}
 						else
 						{

@@ -14,7 +14,7 @@ namespace CloudStorage
 		private async Task SendRequestAsync(string url, bool includeBody)
 		{
 			fqz.Clear();
-			fqs.I();
+			fqs.Reset();
 			if (!Am())
 			{
 				Lq(url);
@@ -104,7 +104,7 @@ namespace CloudStorage
 						}
 						catch (IOException ex)
 						{
-							throw new ApiException(ex, 151, "Cannot open AttachedFile: " + ApiException.b(ex));
+							throw new ApiException(ex, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ex));
 						}
 					}
 				}
@@ -152,7 +152,7 @@ namespace CloudStorage
 				// is 8192 bytes.
 				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
 				pp("Sending Body", "Info");
-				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
 					if (fos)
 					{
@@ -184,7 +184,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				string text = "Cannot upload " + fileName + ": " + ApiException.ErrorMessage(ex);
 				throw new ApiException(ex, 151, text);
 			}
 			finally
@@ -195,7 +195,7 @@ namespace CloudStorage
 					{
 						// IOException on disposal is swallowed so that it cannot hide an upload
 						// error.
-						stream.uy();
+						stream.CloseStream();
 					}
 					catch (IOException)
 					{
@@ -212,7 +212,7 @@ namespace CloudStorage
 				int count = 0;
 				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
 				byte[] buffer = new byte[fqf.C()];
-				while ((count = await stream.M(buffer, 0, buffer.Length)) > 0)
+				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
 					if (frn >= 3)
 					{
@@ -224,7 +224,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				string text = "Cannot upload " + fileName + ": " + ApiException.b(ex);
+				string text = "Cannot upload " + fileName + ": " + ApiException.ErrorMessage(ex);
 				throw new ApiException(ex, 151, text);
 			}
 			finally
@@ -233,7 +233,7 @@ namespace CloudStorage
 				{
 					try
 					{
-						stream.uy();
+						stream.CloseStream();
 					}
 					catch (IOException)
 					{
@@ -279,7 +279,7 @@ namespace CloudStorage
 					}
 
 					fpn = ((ChatSession)this).h;
-					fqs.I();
+					fqs.Reset();
 					fqz.Clear();
 					foj = 1;
 					await oh(true);
@@ -318,7 +318,7 @@ namespace CloudStorage
 				pp("Transfer Complete", "Info");
 				iT("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
 				// pendingError is raised only when VH accepts the status line.
-				if (pendingError != null && StringUtil2.VH(fpn))
+				if (pendingError != null && StringUtil2.IsNullOrEmpty(fpn))
 				{
 					throw new ApiException(pendingError);
 				}

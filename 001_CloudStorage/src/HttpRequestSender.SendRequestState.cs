@@ -51,7 +51,7 @@ internal partial class HttpRequestSender : FormUploader
             Owner.fpu =  "";
             Owner.fpv = "";
             Owner.fqz .Clear();
-            Owner.fqs.I();
+            Owner.fqs.Reset();
             if (!Owner.Am())
             {
                 Owner.Lq(Method);
@@ -246,7 +246,7 @@ internal partial class HttpRequestSender : FormUploader
         private async Task ConnectAsync()
         {
             owner.fqz.Clear();
-            owner.fqs.I();
+            owner.fqs.Reset();
             if (!owner.Am())
             {
                 owner.Lq(requestUrl);
@@ -281,7 +281,7 @@ internal partial class HttpRequestSender : FormUploader
             if (((ChatSession)owner).b().Length > 0)
             {
                 owner.pp("Received ALPN: " + ((ChatSession)owner).b(), "Info");
-                protocols = StringUtil2.mf(((ChatSession)owner).b(), ",");
+                protocols = StringUtil2.Split(((ChatSession)owner).b(), ",");
                 index = 0;
                 for (; index < protocols.Length ; index++)
                 {
@@ -385,7 +385,7 @@ internal partial class HttpRequestSender : FormUploader
                 owner.pp("Request Sent", "Info");
                 await owner.oh(true);
                 // Loops on k until the connection closes or foj reaches gbr.
-                while (owner.Am() && owner.foj != ug.gbr)
+                while (owner.Am() && owner.foj != ResponsePhases.Complete)
                 {
                     await owner.k();
                 }

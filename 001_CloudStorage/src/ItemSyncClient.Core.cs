@@ -49,7 +49,7 @@ base.GB(value);
   // first.
   for (int i = 0; i < extraParams.Count; i++) {
    QueryParam param = (QueryParam) extraParams[i];
-   AddHeader(param.x(), param.I());
+   AddHeader(param.GetName(), param.GetValue());
   }
  }
  // Query text already in the base or upload address is split off here and re-added as parameters,
@@ -61,8 +61,8 @@ base.GB(value);
   url.KeepRange(0, queryIndex);
   var pair = new TextBuffer2();
   var value = new TextBuffer2();
-  for (int i = 0; i < pairs.U(); i++) {
-   pair.Set(pairs.U(i));
+  for (int i = 0; i < pairs.Count(); i++) {
+   pair.Set(pairs.Get(i));
    int separator = pair.IndexOf('=');
    // A pair with no '=' or nothing after it gets an empty value; the name is then cut to the text
    // before '='.
@@ -228,15 +228,15 @@ AddHeaderIfValue("type", userListType.GetText());
   // The first parameter opens the query with '?' and the rest join with '&'; the values come in
   // the order they were added.
   url.Append((i > 0) ? '&' : '?');
-  url.AppendUrlEncoded(param.x());
+  url.AppendUrlEncoded(param.GetName());
   url.Append('=');
   // Upload-chunk values are appended as they stand, while every other operation writes them
   // through the same call that writes the names.
   if (operation == 8) {
-    url.Append(param.I());
+    url.Append(param.GetValue());
   }
   else {
-    url.AppendUrlEncoded(param.I());
+    url.AppendUrlEncoded(param.GetValue());
   }
  }
  }
@@ -356,94 +356,94 @@ AddHeaderIfValue("type", userListType.GetText());
  /// so quotes or backslashes in them change the JSON.
  /// </summary>
  private void BuildShareBody(int shareType, bool forEmail, LinkOptionsData options) {
-  shareBody.l();
-  shareBody.C("{\r\n");
-  shareBody.C("\"ShareType\":\"");
-  shareBody.C(shareType == 0 ? "Send" : "Request");
-  shareBody.C("\",\r\n");
+  shareBody.Reset();
+  shareBody.Append("{\r\n");
+  shareBody.Append("\"ShareType\":\"");
+  shareBody.Append(shareType == 0 ? "Send" : "Request");
+  shareBody.Append("\",\r\n");
   if (shareType == 0) {
-    shareBody.C("\"Items\":[");
+    shareBody.Append("\"Items\":[");
     // Items go as bare id strings in the email form and as {"Id":...} objects otherwise; the last
     // item closes the array. With no ids the array is never closed.
-    for (int i = 0; i < itemIds.U(); i++) {
-     shareBody.C(forEmail ? "\"" : "{\"Id\":\"");
-     shareBody.C(itemIds.U(i));
-     if (!(i == itemIds.U() - 1)) {
-       shareBody.C(forEmail ? "\"," : "\"},\r\n");
+    for (int i = 0; i < itemIds.Count(); i++) {
+     shareBody.Append(forEmail ? "\"" : "{\"Id\":\"");
+     shareBody.Append(itemIds.Get(i));
+     if (!(i == itemIds.Count() - 1)) {
+       shareBody.Append(forEmail ? "\"," : "\"},\r\n");
      }
      else {
-      shareBody.C(forEmail ? "\"],\r\n" : "\"}],\r\n");
+      shareBody.Append(forEmail ? "\"],\r\n" : "\"}],\r\n");
      }
     }
   }
   else if (shareType == 1) {
    if (forEmail) {
-    shareBody.C("\"FolderId\":\"");
-    shareBody.C(folderId.GetText());
-    shareBody.C("\",\r\n");
+    shareBody.Append("\"FolderId\":\"");
+    shareBody.Append(folderId.GetText());
+    shareBody.Append("\",\r\n");
    }
    else {
-    shareBody.C("\"Parent\":{\"Id\":\"");
-    shareBody.C(folderId.GetText());
-    shareBody.C("\"},\r\n");
+    shareBody.Append("\"Parent\":{\"Id\":\"");
+    shareBody.Append(folderId.GetText());
+    shareBody.Append("\"},\r\n");
    }
   }
   if (forEmail) {
-    shareBody.C("\"Emails\":[");
+    shareBody.Append("\"Emails\":[");
     // The closing bracket is written only after the last address, so an empty email list leaves
     // the array open.
-    for (int i = 0; i < emails.U(); i++) {
-      shareBody.C("\"");
-      shareBody.C(emails.U(i));
-      shareBody.C("\"");
-      if (!(i == emails.U() - 1)) {
-        shareBody.C(",");
+    for (int i = 0; i < emails.Count(); i++) {
+      shareBody.Append("\"");
+      shareBody.Append(emails.Get(i));
+      shareBody.Append("\"");
+      if (!(i == emails.Count() - 1)) {
+        shareBody.Append(",");
       }
       else {
-        shareBody.C("],\r\n");
+        shareBody.Append("],\r\n");
       }
     }
-    shareBody.C("\"Subject\":\"");
-    shareBody.C(subject.GetText());
-    shareBody.C("\",\r\n\"Body\":\"");
-    shareBody.C(messageBody.GetText());
-    shareBody.C("\",\r\n");
+    shareBody.Append("\"Subject\":\"");
+    shareBody.Append(subject.GetText());
+    shareBody.Append("\",\r\n\"Body\":\"");
+    shareBody.Append(messageBody.GetText());
+    shareBody.Append("\",\r\n");
   }
   // Title and expiration appear only when set, so the server defaults stay in force.
   if (GetLength(options.S()) != 0) {
-   shareBody.C("\"Title\":\"");
-   shareBody.C(options.S());
-   shareBody.C("\",\r\n");
+   shareBody.Append("\"Title\":\"");
+   shareBody.Append(options.S());
+   shareBody.Append("\",\r\n");
   }
   if (GetLength(options.r()) != 0) {
-   shareBody.C("\"ExpirationDate\":\"");
-   shareBody.C(options.r());
-   shareBody.C("\",\r\n");
+   shareBody.Append("\"ExpirationDate\":\"");
+   shareBody.Append(options.r());
+   shareBody.Append("\",\r\n");
   }
-  shareBody.C("\"ShareAccessLevel\":\"");
+  shareBody.Append("\"ShareAccessLevel\":\"");
   // An access level outside 0 to 3 writes an empty string.
   switch (options.q()) {
    case 0:
-    shareBody.C("Anonymous");
+    shareBody.Append("Anonymous");
     break;
    case 1:
-    shareBody.C("RequireUserInfo");
+    shareBody.Append("RequireUserInfo");
     break;
    case 2:
-    shareBody.C("RequireLoginEmployeesAndClients");
+    shareBody.Append("RequireLoginEmployeesAndClients");
     break;
    case 3:
-    shareBody.C("RequireLoginEmployeesOnly");
+    shareBody.Append("RequireLoginEmployeesOnly");
     break;
   }
-  shareBody.C("\",\r\n");
+  shareBody.Append("\",\r\n");
   if (options.K()) {
-    shareBody.C("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\"},\r\n");
+    shareBody.Append("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\"},\r\n");
   }
   // MaxDownloads is the last field, so it alone carries no trailing comma.
-  shareBody.C("\"MaxDownloads\":\"");
+  shareBody.Append("\"MaxDownloads\":\"");
   shareBody.l(options.v());
-  shareBody.C("\"\r\n}");
+  shareBody.Append("\"\r\n}");
  }
  /// <summary>
  /// useCurrentIds builds the principal and item from the client's current ids instead of the
@@ -474,92 +474,92 @@ AddHeaderIfValue("type", userListType.GetText());
  /// </summary>
  internal async Task<string> ResolveParameterAsync(CommandRequest request) {
  string result;
- if (request.H("IncludeDeletedItems")) {
-   if (request.a()) {
+ if (request.Matches("IncludeDeletedItems")) {
+   if (request.IsQuery()) {
      result = this.includeDeleted ? "True" : "False";
    }
    else {
-     this.includeDeleted = request.T();
+     this.includeDeleted = request.GetBool();
      result = "";
    }
  }
- else if (request.H("IncludeExpiredLinks")) {
-   if (request.a()) {
+ else if (request.Matches("IncludeExpiredLinks")) {
+   if (request.IsQuery()) {
      result = includeExpiredLinks ? "True" : "False";
    }
    else {
-     includeExpiredLinks = request.T();
+     includeExpiredLinks = request.GetBool();
      result = "";
    }
  }
- else if (request.H("DeleteUserCompletely")) {
-   if (request.a()) {
+ else if (request.Matches("DeleteUserCompletely")) {
+   if (request.IsQuery()) {
      result = deleteUserCompletely ? "True" : "False";
    }
    else {
-     deleteUserCompletely = request.T();
+     deleteUserCompletely = request.GetBool();
      result = "";
    }
  }
- else if (request.H("ListUsersType")) {
-   if (request.a()) {
+ else if (request.Matches("ListUsersType")) {
+   if (request.IsQuery()) {
      result = userListType.GetText();
    }
    else {
-     userListType.Set(request.U());
+     userListType.Set(request.GetValue());
      result = "";
    }
  }
- else if (request.H("CreatePermissionNotify")) {
-   if (request.a()) {
+ else if (request.Matches("CreatePermissionNotify")) {
+   if (request.IsQuery()) {
      result = notifyOnPermission ? "True" : "False";
    }
    else {
-     notifyOnPermission = request.T();
+     notifyOnPermission = request.GetBool();
      result = "";
    }
  }
- else if (request.H("CreatePermissionNotifyMessage")) {
-   if (request.a()) {
+ else if (request.Matches("CreatePermissionNotifyMessage")) {
+   if (request.IsQuery()) {
      result = this.permissionMessage.GetText();
    }
    else {
-     this.permissionMessage.Set(request.U());
+     this.permissionMessage.Set(request.GetValue());
      result = "";
    }
  }
- else if (request.H("DeleteChildItemsPermanently")) {
-   if (request.a()) {
+ else if (request.Matches("DeleteChildItemsPermanently")) {
+   if (request.IsQuery()) {
      result = deletePermanently ? "True" : "False";
    }
    else {
-     deletePermanently = request.T();
+     deletePermanently = request.GetBool();
      result = "";
    }
  }
- else if (request.H("ForceSync")) {
-   if (request.a()) {
+ else if (request.Matches("ForceSync")) {
+   if (request.IsQuery()) {
      result = this.forceSync ? "True" : "False";
    }
    else {
-     this.forceSync = request.T();
+     this.forceSync = request.GetBool();
      result = "";
    }
  }
- else if (request.H("SearchPageSize")) {
-   if (request.a()) {
+ else if (request.Matches("SearchPageSize")) {
+   if (request.IsQuery()) {
      result = g().ToString() ?? "";
    }
    else {
-    U(request.J());
+    U(request.GetInt());
      result = "";
    }
  }
  else if (eue != null && eue.r(request)) {
    result = await eue.p(request);
  }
- else if (request.H("LogLevel")) {
-   if (request.a()) {
+ else if (request.Matches("LogLevel")) {
+   if (request.IsQuery()) {
      result = await this.GetBaseValueAsync(request);
    }
    else {
@@ -611,7 +611,7 @@ AddHeaderIfValue("type", userListType.GetText());
     await ExecuteCommandAsync(10);
   }
   finally {
-    itemIds.Y();
+    itemIds.Clear();
   }
   return etn.GetText();
  }

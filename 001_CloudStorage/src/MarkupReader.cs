@@ -160,85 +160,85 @@ internal sealed class MarkupReader : StringUtil {
   protected internal override string GetProperty(ConfigLine setting) {
     // Each branch either returns the setting's current value or applies the given value, depending
     // on setting.p(). Setters fall through to return "".
-    if (setting.l("IgnoreBadAttributePrefixes")) {
-      if (setting.p()) {
+    if (setting.Is("IgnoreBadAttributePrefixes")) {
+      if (setting.IsGet()) {
         return GetIgnoreBadAttributePrefixes().ToString() ?? "";
       } else {
-        this.SetIgnoreBadAttributePrefixes(setting.g());
+        this.SetIgnoreBadAttributePrefixes(setting.BoolValue());
       }
-    } else if (setting.l("IgnoreBadElementPrefixes")) {
-      if (setting.p()) {
+    } else if (setting.Is("IgnoreBadElementPrefixes")) {
+      if (setting.IsGet()) {
         return this.GetIgnoreBadElementPrefixes().ToString() ?? "";
       } else {
-        this.SetIgnoreBadElementPrefixes(setting.g());
+        this.SetIgnoreBadElementPrefixes(setting.BoolValue());
       }
-    } else if (setting.l("CacheContent")) {
-      if (setting.p()) {
+    } else if (setting.Is("CacheContent")) {
+      if (setting.IsGet()) {
         return this.GetCacheContent().ToString() ?? "";
       } else {
-        this.SetCacheContent(setting.g());
+        this.SetCacheContent(setting.BoolValue());
       }
-    } else if (setting.l("DisableEvalEntityEvent")) {
-      if (setting.p()) {
+    } else if (setting.Is("DisableEvalEntityEvent")) {
+      if (setting.IsGet()) {
         return GetDisableEntityEvent().ToString() ?? "";
       } else {
-        this.SetDisableEntityEvent(setting.g());
+        this.SetDisableEntityEvent(setting.BoolValue());
       }
-    } else if (setting.l("HTMLComments")) {
-      if (setting.p()) {
+    } else if (setting.Is("HTMLComments")) {
+      if (setting.IsGet()) {
         return htmlComments.ToString() ?? "";
       } else {
-        htmlComments = setting.g();
+        htmlComments = setting.BoolValue();
       }
-    } else if (setting.l("ResolveXPathOnSet")) {
-      if (setting.p()) {
+    } else if (setting.Is("ResolveXPathOnSet")) {
+      if (setting.IsGet()) {
         return resolveXPathOnSet.ToString() ?? "";
       } else {
-        resolveXPathOnSet = setting.g();
+        resolveXPathOnSet = setting.BoolValue();
       }
-    } else if (setting.l("CustomNamespace")) {
-      if (setting.p()) {
+    } else if (setting.Is("CustomNamespace")) {
+      if (setting.IsGet()) {
         return "";
       } else {
-        this.AddNamespace(setting.e());
+        this.AddNamespace(setting.GetValue());
       }
-    } else if (setting.l("PreserveWhitespace")) {
-      if (setting.p()) {
+    } else if (setting.Is("PreserveWhitespace")) {
+      if (setting.IsGet()) {
         return preserveWhitespace.ToString() ?? "";
       } else {
-        preserveWhitespace = setting.g();
+        preserveWhitespace = setting.BoolValue();
       }
-    } else if (setting.l("ErrorOnEmptyAttr")) {
-      if (setting.p()) {
+    } else if (setting.Is("ErrorOnEmptyAttr")) {
+      if (setting.IsGet()) {
         return errorOnEmptyAttr.ToString() ?? "";
       } else {
-        errorOnEmptyAttr = setting.g();
+        errorOnEmptyAttr = setting.BoolValue();
       }
-    } else if (setting.l("HasXPath") && !setting.p()) {
-      return this.HasXPathMatch(setting.e()).ToString() ?? "";
-    } else if (setting.l("CheckPendingException")) {
-      if (setting.p()) {
+    } else if (setting.Is("HasXPath") && !setting.IsGet()) {
+      return this.HasXPathMatch(setting.GetValue()).ToString() ?? "";
+    } else if (setting.Is("CheckPendingException")) {
+      if (setting.IsGet()) {
         return checkPendingException.ToString() ?? "";
       } else {
-        checkPendingException = setting.g();
+        checkPendingException = setting.BoolValue();
       }
-    } else if (setting.l("AllowLeadingDigit")) {
-      if (setting.p()) {
+    } else if (setting.Is("AllowLeadingDigit")) {
+      if (setting.IsGet()) {
         return GetAllowLeadingDigit().ToString() ?? "";
       } else {
-        this.SetAllowLeadingDigit(setting.g());
+        this.SetAllowLeadingDigit(setting.BoolValue());
       }
-    } else if (setting.l("XContents") && setting.p()) {
+    } else if (setting.Is("XContents") && setting.IsGet()) {
       return GetXContents();
-    } else if (setting.l("RawText") && setting.p()) {
+    } else if (setting.Is("RawText") && setting.IsGet()) {
       return this.GetPendingText();
-    } else if (setting.l("StringProcessingOptions")) {
-      if (setting.p()) {
+    } else if (setting.Is("StringProcessingOptions")) {
+      if (setting.IsGet()) {
         return this.GetStringProcessingMode().ToString() ?? "";
       } else {
-        this.SetStringProcessingMode(setting.W());
+        this.SetStringProcessingMode(setting.IntValue());
       }
-    } else if (setting.l("CurrentElementOffset") && setting.p()) {
+    } else if (setting.Is("CurrentElementOffset") && setting.IsGet()) {
       // With caching off the buffer is compacted, so elementStart is relative to the kept tail.
       // Adding bufferOffset gives the absolute offset, e.g. 40 chars removed and elementStart 5
       // report 45.
@@ -247,23 +247,23 @@ internal sealed class MarkupReader : StringUtil {
       } else {
         return elementStart.ToString() ?? "";
       }
-    } else if (setting.l("ValidateLessThanSign")) {
-      if (setting.p()) {
+    } else if (setting.Is("ValidateLessThanSign")) {
+      if (setting.IsGet()) {
         return validateLessThanSign.ToString() ?? "";
       } else {
-        validateLessThanSign = setting.g();
+        validateLessThanSign = setting.BoolValue();
       }
-    } else if (setting.l("AllowReservedCharacters")) {
-      if (setting.p()) {
+    } else if (setting.Is("AllowReservedCharacters")) {
+      if (setting.IsGet()) {
         return this.allowReservedCharacters?"True":"False";
       } else {
-        this.allowReservedCharacters = setting.g();
+        this.allowReservedCharacters = setting.BoolValue();
       }
-    } else if (setting.l("TreatEntityAsText")) {
-      if (setting.p()) {
+    } else if (setting.Is("TreatEntityAsText")) {
+      if (setting.IsGet()) {
         return this.GetTreatEntityAsText().ToString() ?? "";
       } else {
-        this.SetTreatEntityAsText(setting.g());
+        this.SetTreatEntityAsText(setting.BoolValue());
       }
     } else {
       return base.GetProperty(setting);
@@ -384,8 +384,8 @@ internal sealed class MarkupReader : StringUtil {
   /// </summary>
   public string GetCurrentText() {
     if (hasEntityValue) {
-      if (tokenStart < tokenEnd) entityValue.PO(buffer.ToString(tokenStart, tokenEnd - tokenStart));
-      return entityValue.M();
+      if (tokenStart < tokenEnd) entityValue.Append(buffer.ToString(tokenStart, tokenEnd - tokenStart));
+      return entityValue.GetText();
     }
     return tokenEnd <= tokenStart ? "" : buffer.ToString(tokenStart, tokenEnd - tokenStart);
   }
@@ -864,21 +864,21 @@ internal sealed class MarkupReader : StringUtil {
   private void DecodeBuiltinEntity(StringBuilder source, int start, int end, CharBuffer output) {
     int length = end - start;
     if (length == 2 && source[start] == 'l' && source[start + 1] == 't') {
-      output.PO('<');
+      output.Append('<');
     } else if (length == 2 && source[start] == 'g' && source[start + 1] == 't') {
-      output.PO('>');
+      output.Append('>');
     } else if (length == 3 && source[start] == 'a' && source[start + 1] == 'm' && source[start + 2] == 'p') {
-      output.PO('&');
+      output.Append('&');
     } else if (length == 4 && source[start] == 'a' && source[start + 1] == 'p' && source[start + 2] == 'o' && source[start + 3] == 's') {
-      output.PO('\'');
+      output.Append('\'');
     } else if (length == 4 && source[start] == 'q' && source[start + 1] == 'u' && source[start + 2] == 'o' && source[start + 3] == 't') {
-      output.PO('"');
+      output.Append('"');
     } else if (length > 0 && source[start] == '#') {
       try {
         if (source[start+1] == 'x') {
-          output.PO((char)ByteArrayHelper.po(source.ToString(start+2, end-(start+2))));
+          output.Append((char)ByteArrayHelper.po(source.ToString(start+2, end-(start+2))));
         } else {
-          output.PO((char)int.Parse(source.ToString(start+1, end-(start+1))));
+          output.Append((char)int.Parse(source.ToString(start+1, end-(start+1))));
         }
       } catch (Exception) {}
     }
@@ -893,12 +893,12 @@ internal sealed class MarkupReader : StringUtil {
     if (buildTree || stringProcessingMode==1) DecodeBuiltinEntity(buffer, entityStart, entityEnd, result);
     // When nothing was decoded, the entity is kept as written. ';' is added back only if it was
     // the actual terminator, so "&x " yields "&x".
-    if (result.v()==0) {
+    if (result.GetLength()==0) {
       string name = this.GetTextRange(entityStart, entityEnd);
       if (!IsLenient() && ByteArrayHelper.pR(name)) throw (new ServiceException(204, "Unescaped character " + buffer[entityStart-1] + " in the XML"));
-      result.PO('&');
-      result.PO(name);
-      if (terminator == ';') result.PO(terminator);
+      result.Append('&');
+      result.Append(name);
+      if (terminator == ';') result.Append(terminator);
     }
     // The sink may replace the value, e.g. to resolve a custom entity, unless the entity event is
     // disabled.
@@ -906,7 +906,7 @@ internal sealed class MarkupReader : StringUtil {
       String entityName = this.GetTextRange(entityStart, entityEnd);
       ResolveEntity(entityName, result);
     }
-    return result.M();
+    return result.GetText();
   }
 
   private void ReadElementName() {
@@ -1566,7 +1566,7 @@ internal sealed class MarkupReader : StringUtil {
               // An unquoted value that begins with '&' starts collecting into entityValue, which
               // is reset first.
               hasEntityValue = true;
-              entityValue.D(0);
+              entityValue.SetLength(0);
               break;
             default:
               tokenStart = position - 1;
@@ -1617,7 +1617,7 @@ internal sealed class MarkupReader : StringUtil {
               // same value append to it.
               if (!hasEntityValue) {
                 hasEntityValue = true;
-                entityValue.D(0);
+                entityValue.SetLength(0);
               }
               tokenEnd = position - 1;
               entityStart = position;
@@ -1639,7 +1639,7 @@ internal sealed class MarkupReader : StringUtil {
             if (ch == '&' && !treatEntityAsText) {
               if (!hasEntityValue) {
                 hasEntityValue = true;
-                entityValue.D(0);
+                entityValue.SetLength(0);
               }
               tokenEnd = position - 1;
               entityStart = position;
@@ -1729,8 +1729,8 @@ internal sealed class MarkupReader : StringUtil {
               string unquotedEntity = this.ExpandEntity(ch);
               // Text before the entity in an unquoted value is appended before the expansion. A
               // ';' then restarts the token after it.
-              if (tokenEnd > tokenStart) entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(unquotedEntity);
+              if (tokenEnd > tokenStart) entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(unquotedEntity);
               state = 7;
               if (ch != ';') {
                 position--;
@@ -1750,8 +1750,8 @@ internal sealed class MarkupReader : StringUtil {
               eventEnd = position;
               entityEnd = position-1;
               string singleQuotedEntity = this.ExpandEntity(ch);
-              entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(singleQuotedEntity);
+              entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(singleQuotedEntity);
               // The literal part has been copied into entityValue, so the range is reset. It
               // restarts after ';', or at the terminator when that character is re-read.
               tokenEnd = tokenStart = entityEnd;
@@ -1774,8 +1774,8 @@ internal sealed class MarkupReader : StringUtil {
               eventEnd = position;
               entityEnd = position-1;
               string doubleQuotedEntity = this.ExpandEntity(ch);
-              entityValue.PO(this.GetTextRange(tokenStart, tokenEnd));
-              entityValue.PO(doubleQuotedEntity);
+              entityValue.Append(this.GetTextRange(tokenStart, tokenEnd));
+              entityValue.Append(doubleQuotedEntity);
               tokenEnd = tokenStart = entityEnd;
               state = 12;
               if (ch != ';') {
@@ -2020,10 +2020,10 @@ internal sealed class MarkupReader : StringUtil {
   /// </summary>
   public void ResolveEntity(String name, CharBuffer value) {
     if (eventSink != null) {
-      String[] result = {value.M()};
+      String[] result = {value.GetText()};
       eventSink.yu(name, result);
-      value.D(0);
-      value.PO(result[0]);
+      value.SetLength(0);
+      value.Append(result[0]);
     }
   }
 

@@ -208,11 +208,11 @@ namespace CloudStorage {
 				else if (outputStream != null) {
 					await outputStream.WriteAsync(output, 0, output.Length);
 					await outputStream.FlushAsync();
-					if (closeStream) outputStream.uy();
+					if (closeStream) outputStream.CloseStream();
 				}
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 305, "Can't write output: " + ApiException.b(ex));
+				throw new ApiException(ex, 305, "Can't write output: " + ApiException.ErrorMessage(ex));
 			}
 		}
 

@@ -8,7 +8,7 @@ namespace CloudStorage {
 			// A failed request is held instead of thrown right away, so that an error body such as
 			// {"error":...} can still be read and reported.
 			try {
-				this.LF(StringUtil2.Vf(RequestUrl));
+				this.LF(StringUtil2.GetBytes(RequestUrl));
 				this.LX("application/x-www-form-urlencoded");
 				this.LW(RequestBody);
 				await this.LY(2);
@@ -17,7 +17,7 @@ namespace CloudStorage {
 			}
 			ResponseText = this.awn.Y(this.tb());
 			// The held error is thrown at once only when there is no reply text to parse.
-			if (PendingError != null && OAuthClient.fD(ResponseText)) throw PendingError;
+			if (PendingError != null && string.IsNullOrEmpty(ResponseText)) throw PendingError;
 			this.hdr.Clear();
 			ResponseText = ResponseText.Trim();
 			// The reply is accepted only if it is a JSON object. Any other text raises 811 and
@@ -46,7 +46,7 @@ namespace CloudStorage {
 				string FieldName = Field.x().ToLower(System.Globalization.CultureInfo.InvariantCulture);
 				if (FieldName.Equals("access_token")) {
 					this.a(Field.I());
-					string[] TokenParts = StringUtil2.mf(this.hdm,".");
+					string[] TokenParts = StringUtil2.Split(this.hdm,".");
 					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
 						// The payload segment is base64url without padding, so it is padded back
 						// to a multiple of 4. A 22-char segment gets "==" and a 23-char one gets
@@ -58,7 +58,7 @@ namespace CloudStorage {
 							TokenParts[1] += "=";
 						}
 						try {
-							this.JwtPayload = StringUtil2.VY(StringUtil2.b(TokenParts[1]));
+							this.JwtPayload = StringUtil2.GetString(StringUtil2.b(TokenParts[1]));
 						} catch (Exception) {
 							// If the payload cannot be decoded, claim parsing is skipped. The
 							// access token set above is still kept.
@@ -85,7 +85,7 @@ namespace CloudStorage {
 				// the body.
 				if (PendingError != null) throw PendingError;
 				string ErrorCode = this.fK("error");
-				if (!OAuthClient.fD(ErrorCode)) {
+				if (!string.IsNullOrEmpty(ErrorCode)) {
 					// Only grant mode 4 adds error_description to the message.
 					if (this.grantMode == 4) {
 						string ErrorDescription = this.fK("error_description");
@@ -102,12 +102,12 @@ namespace CloudStorage {
 			if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
 			// The local listener is started only when no redirect URI is set or authorization is
 			// forced. An existing redirect URI is never overwritten.
-			if (OAuthClient.fD(this.redirectUri) | ForceAuthorize) {
+			if (string.IsNullOrEmpty(this.redirectUri) | ForceAuthorize) {
 				if (!this.hdt.M())
 				{
 					await this.fi();
 				}
-				if (OAuthClient.fD(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
 			}
 			// After the first request, the authorization URL is regenerated on each call.
 			if (this.AuthorizationRequest) {
@@ -121,7 +121,7 @@ namespace CloudStorage {
 			string[] AuthUrls = new string[] { this.AuthorizationUrl };
 			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
 			this.AuthorizationUrl = AuthUrls[0];
-			if (!OAuthClient.fD(BrowserLaunchArgs[0])) {
+			if (!string.IsNullOrEmpty(BrowserLaunchArgs[0])) {
 				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 				OAuthClient.v(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
 			}
@@ -129,7 +129,7 @@ namespace CloudStorage {
 				this.hdt.J(true);
 				// The deadline is now plus BrowserResponseTimeout scaled by asy. A timeout of 0 or
 				// less means the wait has no limit.
-				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
 				// The wait ends when the listener stops or hef is set.
 				while (this.hdt.x() && !this.hef) {
 					await this.k();
@@ -140,7 +140,7 @@ namespace CloudStorage {
 					}
 					// On timeout the listener is stopped and closed before 201 is thrown, so it is
 					// not left open.
-					if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+					if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
 						this.hdt.J(false);
 						await this.fo();
 						throw new ApiException(201, "Timeout.");
@@ -159,8 +159,8 @@ namespace CloudStorage {
 		private async System.Threading.Tasks.Task EnsureTokenAsync() {
 			// Authorization runs only when there is neither an access token nor an authorization
 			// code.
-			if (OAuthClient.fD(this.hdm)) {
-				if (OAuthClient.fD(this.hdn)) {
+			if (string.IsNullOrEmpty(this.hdm)) {
+				if (string.IsNullOrEmpty(this.hdn)) {
 					await this.AuthorizeAsync(false, false);
 				}
 				await this.fm(false);
@@ -168,8 +168,8 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task ValidateAuthCodeAsync() {
-			if (OAuthClient.fD(this.hdm)) {
-				if (OAuthClient.fD(this.hdn))
+			if (string.IsNullOrEmpty(this.hdm)) {
+				if (string.IsNullOrEmpty(this.hdn))
 				{
 					// The authorization URL is still produced before failing, so the caller can
 					// read it and supply the code.
@@ -185,15 +185,15 @@ namespace CloudStorage {
 
 		private async System.Threading.Tasks.Task JwtAssertionAsync() {
 			// An existing access token makes building the assertion unnecessary.
-			if (!OAuthClient.fD(this.hdm)) {
+			if (!string.IsNullOrEmpty(this.hdm)) {
 				return;
 			}
 			// For provider 1, empty issuer and subject default to P.
 			if (this.JwtServiceProvider == 1) {
-				if (StringUtil2.VH(this.JwtIssuer)) {
+				if (StringUtil2.IsNullOrEmpty(this.JwtIssuer)) {
 					this.JwtIssuer = this.P;
 				}
-				if (StringUtil2.VH(this.JwtSubject)) {
+				if (StringUtil2.IsNullOrEmpty(this.JwtSubject)) {
 					this.JwtSubject = this.P;
 				}
 			}
@@ -208,7 +208,7 @@ namespace CloudStorage {
 				Certificate = null;
 			}
 			OAuthClient.fY(CurrentSegment);
-			this.y = StringUtil2.W(14, CurrentSegment.M());
+			this.y = StringUtil2.W(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
 			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
@@ -222,10 +222,10 @@ namespace CloudStorage {
 			OAuthClient.M("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
 			OAuthClient.M("sub", this.JwtSubject, CurrentSegment);
 			OAuthClient.fY(CurrentSegment);
-			this.y += "." + StringUtil2.W(14, CurrentSegment.M());
+			this.y += "." + StringUtil2.W(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
-			if (!OAuthClient.fD(this.heq) && StringUtil2.my(this.heq, "RS256")) {
+			if (!string.IsNullOrEmpty(this.heq) && StringUtil2.EqualsIgnoreCase(this.heq, "RS256")) {
 				this.y += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.y, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {
@@ -236,9 +236,9 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task BrowserLoginAsync() {
-			if (OAuthClient.fD(this.hdm)) {
+			if (string.IsNullOrEmpty(this.hdm)) {
 				if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
-				if (OAuthClient.fD(this.redirectUri)) {
+				if (string.IsNullOrEmpty(this.redirectUri)) {
 					if (!this.hdt.M())
 					{
 						await this.fi();
@@ -254,13 +254,13 @@ namespace CloudStorage {
 				string[] AuthUrls = new string[] { this.AuthorizationUrl };
 				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
 				this.AuthorizationUrl = AuthUrls[0];
-				if (!OAuthClient.fD(BrowserArgs[0])) {
+				if (!string.IsNullOrEmpty(BrowserArgs[0])) {
 					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 					OAuthClient.v(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
 				}
 				if (this.hdt.M()) {
 					this.hdt.J(true);
-					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.v() + this.BrowserResponseTimeout * this.asy;
+					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
 					while (this.hdt.x() && !this.hef) {
 						await this.k();
 						await this.hdt.k();
@@ -268,7 +268,7 @@ namespace CloudStorage {
 						{
 							this.hdt.J(false);
 						}
-						if (this.BrowserResponseTimeout > 0 && MonotonicClock.v() > this.hee) {
+						if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
 							this.hdt.J(false);
 							await this.fo();
 							throw new ApiException(201, "Timeout.");
@@ -303,11 +303,11 @@ namespace CloudStorage {
 				FormBody.Append("&scope=");
 				FormBody.AppendUrlEncoded(this.f);
 			}
-			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.U(); FieldIndex++) {
+			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.Count(); FieldIndex++) {
 				FormBody.Append("&");
-				FormBody.Append(this.FormVarNames.U(FieldIndex));
+				FormBody.Append(this.FormVarNames.Get(FieldIndex));
 				FormBody.Append("=");
-				FormBody.AppendUrlEncoded(this.FormVarValues.U(FieldIndex));
+				FormBody.AppendUrlEncoded(this.FormVarValues.Get(FieldIndex));
 			}
 			try {
 				this.ir((this.Username.Length > 0) ? this.Username : this.P);

@@ -40,8 +40,8 @@ internal partial class OAuthClient: HttpRequestSender {
   private async Task CheckDeviceCodeAsync() {
     string url;
 
-    if (!fD(hdm)) return;
-    if (fD(hdn)) {
+    if (!string.IsNullOrEmpty(hdm)) return;
+    if (string.IsNullOrEmpty(hdn)) {
       url = await fV();
       #pragma warning disable CS0618
       AuthorizationUrl = url;
@@ -60,25 +60,25 @@ internal partial class OAuthClient: HttpRequestSender {
     H(M(), x(), l(), K(), T(), b(), tokens, refreshTokens, timestamps, lifetimes);
     // A cached token is reused only while under 90% of its lifetime has passed; with a 3600 s
     // lifetime that is 3,240,000 ms after the timestamp.
-    if ((0 < tokens[0].Length) && (MonotonicClock.v() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
+    if ((0 < tokens[0].Length) && (MonotonicClock.NowMilliseconds() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
 
     if (interactive) {
       if (fd()) {
         g("https://oauth.nsoftware.example/oauth");
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
         fQ(redirect);
       }
       else if (!o().Equals("")) {
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.Vf("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
         fQ(redirect);
       }
     }
 
     // Refresh only when a refresh token exists and the access token is missing or past the same
     // 90% mark; otherwise a full grant runs.
-    if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.v() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
+    if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.NowMilliseconds() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
       #pragma warning disable CS0618 // Type or member is obsolete
       iT("Refreshing OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
@@ -93,8 +93,8 @@ internal partial class OAuthClient: HttpRequestSender {
     string header = await fl();
     string token = header;
     // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
-    if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.md(token, "Bearer ".Length);
-    timestamps[0] = MonotonicClock.v();
+    if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.SubstringFrom(token, "Bearer ".Length);
+    timestamps[0] = MonotonicClock.NowMilliseconds();
     lifetimes[0] = pC();
     #pragma warning disable CS0618 // Type or member is obsolete
     iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
@@ -134,13 +134,13 @@ internal partial class OAuthClient: HttpRequestSender {
     int index;
     HttpHeader header;
 
-    if (fD(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
+    if (string.IsNullOrEmpty(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
     if (grantMode != 4) {  // Not Admin Consent
-      if (fD(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
+      if (string.IsNullOrEmpty(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
       if (m == 2) {
 
         await pR();
-        if (StringUtil2.VH(fK("verification_url"))) return fK("verification_uri");
+        if (StringUtil2.IsNullOrEmpty(fK("verification_url"))) return fK("verification_uri");
         return fK("verification_url");
 
       }
@@ -149,7 +149,7 @@ internal partial class OAuthClient: HttpRequestSender {
       // otherwise with '?'.
       buffer.Append(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
       M("client_id", P);
-      if (StringUtil2.VH(heg)) M("response_type", fg(1) ? "token" : "code");
+      if (StringUtil2.IsNullOrEmpty(heg)) M("response_type", fg(1) ? "token" : "code");
       else M("response_type", heg);
       M("redirect_uri", redirectUri);
       M("scope", f);
@@ -187,7 +187,7 @@ internal partial class OAuthClient: HttpRequestSender {
   private async Task<string> GetAuthorizationHeaderAsync() {
     string header;
     hef = false;
-    if (fD(L)) {
+    if (string.IsNullOrEmpty(L)) {
       if (m == 1) {
         await ff();
       }
@@ -220,7 +220,7 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       await fm(true);
     }
-    if (pb() && fD(hdm)) throw new ApiException(801, "The server did not return an access token.");
+    if (pb() && string.IsNullOrEmpty(hdm)) throw new ApiException(801, "The server did not return an access token.");
     // Any non-zero token type is rejected; only Bearer is accepted.
     if (hdz != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)
@@ -235,11 +235,11 @@ internal partial class OAuthClient: HttpRequestSender {
       body.Append("&scope=");
       body.AppendUrlEncoded(f);
     }
-    for (int index = 0; index < FormVarNames.U(); index++) {
+    for (int index = 0; index < FormVarNames.Count(); index++) {
       body.Append("&");
-      body.Append(FormVarNames.U(index));
+      body.Append(FormVarNames.Get(index));
       body.Append("=");
-      body.AppendUrlEncoded(FormVarValues.U(index));
+      body.AppendUrlEncoded(FormVarValues.Get(index));
     }
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.

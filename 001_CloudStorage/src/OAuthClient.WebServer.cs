@@ -25,8 +25,8 @@ namespace CloudStorage
 			pos = request.IndexOf("?", System.StringComparison.Ordinal);
 			if (pos > 0)
 			{
-				path = StringUtil2.K(request, 0, pos);
-				query = StringUtil2.md(request, pos + 1);
+				path = StringUtil2.Substring(request, 0, pos);
+				query = StringUtil2.SubstringFrom(request, pos + 1);
 			}
 			var succeeded = false;
 
@@ -37,16 +37,16 @@ namespace CloudStorage
 			{
 				StringList2 pair = new StringList2();
 				int pairIndex;
-				for (pairIndex = 0; pairIndex < pairs.U(); pairIndex++)
+				for (pairIndex = 0; pairIndex < pairs.Count(); pairIndex++)
 				{
-					pair.Y();
-					this.v(pairs.U(pairIndex), "=", pair);
+					pair.Clear();
+					this.v(pairs.Get(pairIndex), "=", pair);
 
 					// The AS may return a "key" with no "value".
-					if (pair.U() == 2)
+					if (pair.Count() == 2)
 					{
-						pair.e(1, StringUtil2.T(pair.U(1)));
-						this.hdr.Add(new HttpHeader(pair.U(0), pair.U(1), false));
+						pair.SetItem(1, StringUtil2.T(pair.Get(1)));
+						this.hdr.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
 					}
 				}
 			}
@@ -68,7 +68,7 @@ namespace CloudStorage
 					}
 					else if (key.Equals("admin_consent"))
 					{
-						succeeded = StringUtil2.my(value, "true");
+						succeeded = StringUtil2.EqualsIgnoreCase(value, "true");
 						this.hev = succeeded;
 					}
 					else if (key.Equals("error"))
@@ -135,7 +135,7 @@ namespace CloudStorage
 				for (index = 0; index < headers.Count; index++)
 				{
 					HttpHeader header = ((HttpHeader)headers[index]);
-					if (OAuthClient.U((header.GetName()), "code"))
+					if (StringUtil2.EqualsIgnoreCase((header.GetName()), "code"))
 					{
 						this.hdn = header.GetValue();
 						succeeded = true;
@@ -193,7 +193,7 @@ namespace CloudStorage
 
 			response += "\r\n" + responseBodies[0];
 
-			await this.hdt.SendDataAsync(connectionId, StringUtil2.Vf(response));
+			await this.hdt.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
 			await this.hdt.CloseConnectionAsync(connectionId);
 			if (!isError)
 			{
@@ -243,7 +243,7 @@ namespace CloudStorage
 
 			this.G();
 
-			if (!StringUtil2.VH(sessionName))
+			if (!StringUtil2.IsNullOrEmpty(sessionName))
 				this.SetLocalHost(sessionName);
 
 			this.SetEnabled(true);

@@ -11,7 +11,7 @@ namespace CloudStorage {
             // both before and after the wait.
             while (!(this.pollState.IsEmpty()))
             {
-                AsyncHelper.J(CollectionUtil.n(this.awr, 20));
+                AsyncHelper.RunSync(CollectionUtil.n(this.awr, 20));
             }
 
             CollectionUtil.i(this.awr);
@@ -208,12 +208,12 @@ namespace CloudStorage {
                         try
                         {
                             reader = new FileUploadStream(fileSource);
-                            while ((bytesRead = (await reader.uy(chunkBuffer))) > 0)
+                            while ((bytesRead = (await reader.ReadAsync(chunkBuffer))) > 0)
                             {
-                                imageBuffer.C(chunkBuffer, 0, bytesRead);
+                                imageBuffer.Append(chunkBuffer, 0, bytesRead);
                             }
 
-                            reader.uy();
+                            reader.CloseStream();
                         }
                         catch (Exception)
                         {
@@ -230,7 +230,7 @@ namespace CloudStorage {
                             {
                                 // The reader is closed again here, and any exception from that
                                 // close is ignored so it cannot hide the result or the 305 error.
-                                reader.uy();
+                                reader.CloseStream();
                             }
                             catch (Exception)
                             {
@@ -242,12 +242,12 @@ namespace CloudStorage {
                     // match is case-sensitive.
                     if (path.EndsWith(".svg", StringComparison.Ordinal))
                     {
-                        result = StringUtil2.Vm(imageBuffer.M());
+                        result = StringUtil2.Vm(imageBuffer.ToArray());
                     }
                     else
                     {
                         string base64Data;
-                        base64Data = StringUtil2.o(imageBuffer.M());
+                        base64Data = StringUtil2.o(imageBuffer.ToArray());
                         // Every other local file is labelled image/png whatever its real format.
                         result = ("<img src=\"data:image/png;base64," + (base64Data + "\" />"));
                     }
@@ -280,12 +280,12 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task ObtainUserCode()
         {
-            if ((OAuthClient.fD(this.P) == true))
+            if ((string.IsNullOrEmpty(this.P) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.O) == true))
+            if ((string.IsNullOrEmpty(this.O) == true))
             {
                 throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
             }
@@ -294,7 +294,7 @@ namespace CloudStorage {
             body = new TextBuffer2();
             body.Append("client_id=");
             body.AppendUrlEncoded(this.P);
-            if ((OAuthClient.fD(this.f) == false))
+            if ((string.IsNullOrEmpty(this.f) == false))
             {
                 body.Append("&scope=");
                 body.AppendUrlEncoded(this.f);
@@ -308,7 +308,7 @@ namespace CloudStorage {
             string interval;
             interval = this.fK("interval");
             // When the reply has no interval, the current PollingInterval is kept.
-            if ((OAuthClient.fD(interval) == false))            //  interval is optional.
+            if ((string.IsNullOrEmpty(interval) == false))            //  interval is optional.
             {
                 this.PollingInterval = OAuthClient.ParseSeconds(interval);
             }
@@ -316,17 +316,17 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task PollDeviceToken()
         {
-            if ((OAuthClient.fD(this.P) == true))
+            if ((string.IsNullOrEmpty(this.P) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.hds) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
 
-            if ((OAuthClient.fD(this.hdn) == true))
+            if ((string.IsNullOrEmpty(this.hdn) == true))
             {
                 throw new ApiException(809, "No AuthorizationCode specified. Call GetAuthorizationURL first to populate AuthorizationCode automatically.");
             }
@@ -337,7 +337,7 @@ namespace CloudStorage {
             body.AppendUrlEncoded(this.hdn);
             body.Append("&client_id=");
             body.AppendUrlEncoded(this.P);
-            if ((OAuthClient.fD(this.hdq) == false))
+            if ((string.IsNullOrEmpty(this.hdq) == false))
             {
                 body.Append("&client_secret=");
                 body.AppendUrlEncoded(this.hdq);
@@ -351,7 +351,7 @@ namespace CloudStorage {
             // Polling stops on cancellation (hef), when the remaining time c runs out, once hdm is
             // filled, or on any reply other than authorization_pending. For example, c = 600 with
             // PollingInterval = 5 allows at most 120 requests.
-            while ((!this.hef && this.c > 0 && OAuthClient.fD(this.hdm) && OAuthClient.U(error, "authorization_pending")))
+            while ((!this.hef && this.c > 0 && string.IsNullOrEmpty(this.hdm) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
             {
                 // The wait comes before each request, so even the first poll is delayed by one
                 // interval.
@@ -364,7 +364,7 @@ namespace CloudStorage {
 
             // Any non-empty error fails here. That includes authorization_pending still being the
             // last reply when the time ran out.
-            if ((OAuthClient.fD(error) == false))
+            if ((string.IsNullOrEmpty(error) == false))
             {
                 throw new ApiException(811, String.Concat("Error: ", error));
             }
@@ -377,19 +377,19 @@ namespace CloudStorage {
             // required for every flow.
             if (!(this.m == 4))
             {
-                if ((OAuthClient.fD(this.P) == true))
+                if ((string.IsNullOrEmpty(this.P) == true))
                 {
                     throw new ApiException(803, "The ClientId property must be set before calling this method.");
                 }
 
-                if ((isRefresh == false && OAuthClient.fD(this.hdn) == true))
+                if ((isRefresh == false && string.IsNullOrEmpty(this.hdn) == true))
                 {
                     throw new ApiException(809, "No AuthorizationCode specified.");
                 }
 
             }
 
-            if ((OAuthClient.fD(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.hds) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
@@ -457,7 +457,7 @@ namespace CloudStorage {
                 {
                     body.Append("&client_id=");
                     body.AppendUrlEncoded(this.P);
-                    if ((OAuthClient.fD(this.hdq) == false))
+                    if ((string.IsNullOrEmpty(this.hdq) == false))
                     {
                         body.Append("&client_secret=");
                         body.AppendUrlEncoded(this.hdq);
@@ -479,7 +479,7 @@ namespace CloudStorage {
 
             // When both Office 365 settings are present and fh() is empty, the discovery address
             // is passed to fv before the token request is sent.
-            if ((OAuthClient.fD(this.Office365ServiceCapability) == false && OAuthClient.fD(this.Office365ServiceApiVersion) == false && OAuthClient.fD(this.fh()) == true))
+            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.fh()) == true))
             {
                 this.fv("https://api.office.com/discovery/");
             }
@@ -488,18 +488,18 @@ namespace CloudStorage {
             // FormVarValues is read at the same index, so it must have at least as many entries as
             // FormVarNames.
             int index;
-            for (index = 0; (index < this.FormVarNames.U()); index = (index + 1))
+            for (index = 0; (index < this.FormVarNames.Count()); index = (index + 1))
             {
                 body.Append("&");
-                body.Append(this.FormVarNames.U(index));
+                body.Append(this.FormVarNames.Get(index));
                 body.Append("=");
-                body.AppendUrlEncoded(this.FormVarValues.U(index));
+                body.AppendUrlEncoded(this.FormVarValues.Get(index));
             }
 
             await this.e(this.hds, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
             // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
-            if ((isRefresh == false && OAuthClient.fD(this.hdm) == false && OAuthClient.fD(this.Office365ServiceCapability) == false && OAuthClient.fD(this.Office365ServiceApiVersion) == false))
+            if ((isRefresh == false && string.IsNullOrEmpty(this.hdm) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
             {
                 await this.fC();
             }
@@ -535,7 +535,7 @@ namespace CloudStorage {
             json = this.awn.Y(this.tb());
             // The held error is thrown straight away only when there is no response text to
             // inspect.
-            if ((pendingError != null && OAuthClient.fD(json) == true))
+            if ((pendingError != null && string.IsNullOrEmpty(json) == true))
             {
                 throw pendingError;
             }
@@ -569,7 +569,7 @@ namespace CloudStorage {
                         apiVersion = this.fj(("serviceApiVersion"));
                         // The first entry whose capability and API version both match wins, and
                         // later entries are not examined.
-                        if ((StringUtil2.my(capability, this.Office365ServiceCapability) == true && StringUtil2.my(apiVersion, this.Office365ServiceApiVersion) == true))
+                        if ((StringUtil2.EqualsIgnoreCase(capability, this.Office365ServiceCapability) == true && StringUtil2.EqualsIgnoreCase(apiVersion, this.Office365ServiceApiVersion) == true))
                         {
                             this.Office365ServiceEndpoint = this.fj(("serviceEndpointUri"));
                             resourceId = this.fj(("serviceResourceId"));
@@ -597,7 +597,7 @@ namespace CloudStorage {
             }
 
             // With no matching service, resourceId stays null and 812 is thrown.
-            if ((OAuthClient.fD(resourceId) == true))
+            if ((string.IsNullOrEmpty(resourceId) == true))
             {
                 throw new ApiException(812, "An Office 365 service matching the specified capability and API version could not be found.");
             }

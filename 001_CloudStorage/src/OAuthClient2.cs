@@ -5,7 +5,7 @@ namespace CloudStorage {
 	/// Wraps the OAuth client. It copies profile settings in, fetches a token, and forwards log,
 	/// error and SSL events to the authorizer with an "[OAuth] " prefix.
 	/// </summary>
-	internal sealed class OAuthClient2 : mZA {
+	internal sealed class OAuthClient2 : OAuthCore {
 		private IAuthorizer authorizer;
 		private ClientProfile profile;
 		private string accessToken;
@@ -24,7 +24,7 @@ namespace CloudStorage {
 		}
 
 		public void ConfigureParams(string userAgent, string region, string manufacturer) {
-			this.OA();
+			this.ResetTokens();
 			profile.SetUserAgent(userAgent);
 			profile.SetRegion(region);
 			profile.SetManufacturer(manufacturer);
@@ -47,38 +47,38 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// The profile and token are cleared before base.OA runs, and the PKCE flag and the value 2
+		/// The profile and token are cleared before base.ResetTokens runs, and the PKCE flag and the value 2
 		/// are applied after it, so the base reset cannot undo them.
 		/// </summary>
-		public override void OA() {
+		public override void ResetTokens() {
 			profile.Reset();
 			automaticRefresh = true;
 			forceRefresh = false;
 			accessToken = "";
-			base.OA();
-			this.mA(true);
-			this.mW(2);
+			base.ResetTokens();
+			this.SetUsePkce(true);
+			this.SetChallengeEncoding(2);
 		}
 
 		public void FetchAccessToken(bool interactive) {
-			this.fj(interactive);
-			g(profile.GetDeviceId());
-			H(profile.GetManufacturer());
-			this.S(profile.GetPlatform());
-			this.q(profile.GetLocale());
-			this.W(profile.GetWidth());
-			p(profile.GetHeight());
-			this.C(profile.GetTimezone());
-			this.T(profile.GetLanguage());
-			this.b(profile.GetUserAgent());
-			this.I(profile.GetRegion());
+			this.SetInteractive(interactive);
+			SetRefreshToken(profile.GetDeviceId());
+			SetScope(profile.GetManufacturer());
+			this.SetClientId(profile.GetPlatform());
+			this.SetRedirectURI(profile.GetLocale());
+			this.SetClientProfile(profile.GetWidth());
+			SetGrantType(profile.GetHeight());
+			this.SetExpiresAt(profile.GetTimezone());
+			this.SetClientSecret(profile.GetLanguage());
+			this.SetAuthURL(profile.GetUserAgent());
+			this.SetTokenURL(profile.GetRegion());
 			// The device name is only passed on when I() returns 1.
-			if (this.I() == 1) {
-				this.v(profile.GetDeviceName());
+			if (this.GetGrantType() == 1) {
+				this.SetAuthorizationCode(profile.GetDeviceName());
 			}
 
 			try {
-				accessToken = this.fd(forceRefresh);
+				accessToken = this.Authorize(forceRefresh);
 			} catch (ServiceException e) {
 				// Error 816 from a non-interactive fetch becomes error 701, which reports that the
 				// token is missing or expired. Interactive fetches rethrow the original error.
@@ -98,38 +98,38 @@ namespace CloudStorage {
 			}
 			// Device name, id and timezone produced by the fetch are written back to the profile
 			// so the next fetch sends them.
-			profile.SetDeviceName(this.M());
-			profile.SetDeviceId(this.v());
-			profile.SetTimezone(base.b());
+			profile.SetDeviceName(this.GetAuthorizationCode());
+			profile.SetDeviceId(this.GetRefreshToken());
+			profile.SetTimezone(base.GetExpiresAt());
 		}
 
 		public bool IsUnknownProperty(ConfigLine setting) {
 			// True when the setting is one of the listed OAuth names, in spite of the method name;
 			// ProcessSetting handles those same names.
-			if (!(!setting.l("OAuthAccessTokenExpiration")
-				&& !setting.l("OAuthAuthorizationTokenType")
-				&& !setting.l("OAuthAutomaticRefresh")
-				&& !setting.l("OAuthBrowserResponseTimeout")
-				&& !setting.l("OAuthIncludeEmptyRedirectURI")
-				&& !setting.l("OAuthJWTPayload")
-				&& !setting.l("OAuthJWTXPath")
-				&& !setting.l("OAuthJWTXText")
-				&& !setting.l("OAuthParamCount")
-				&& !setting.l("OAuthParamName")
-				&& !setting.l("OAuthParamValue")
-				&& !setting.l("OAuthPasswordGrantUsername")
-				&& !setting.l("OAuthPKCEChallengeEncoding")
-				&& !setting.l("OAuthReUseWebServer")
-				&& !setting.l("OAuthUsePKCE")
-				&& !setting.l("OAuthWebServerFailedResponse")
-				&& !setting.l("OAuthWebServerHost")
-				&& !setting.l("OAuthWebServerPort")
-				&& !setting.l("OAuthWebServerResponse")
-				&& !setting.l("OAuthWebServerCertStore")
-				&& !setting.l("OAuthWebServerCertStorePassword")
-				&& !setting.l("OAuthWebServerCertStoreType")
-				&& !setting.l("OAuthWebServerCertSubject")
-				&& !setting.l("OAuthWebServerSSLEnabled")) || setting.l("OAuthWebServerActive")) {
+			if (!(!setting.Is("OAuthAccessTokenExpiration")
+				&& !setting.Is("OAuthAuthorizationTokenType")
+				&& !setting.Is("OAuthAutomaticRefresh")
+				&& !setting.Is("OAuthBrowserResponseTimeout")
+				&& !setting.Is("OAuthIncludeEmptyRedirectURI")
+				&& !setting.Is("OAuthJWTPayload")
+				&& !setting.Is("OAuthJWTXPath")
+				&& !setting.Is("OAuthJWTXText")
+				&& !setting.Is("OAuthParamCount")
+				&& !setting.Is("OAuthParamName")
+				&& !setting.Is("OAuthParamValue")
+				&& !setting.Is("OAuthPasswordGrantUsername")
+				&& !setting.Is("OAuthPKCEChallengeEncoding")
+				&& !setting.Is("OAuthReUseWebServer")
+				&& !setting.Is("OAuthUsePKCE")
+				&& !setting.Is("OAuthWebServerFailedResponse")
+				&& !setting.Is("OAuthWebServerHost")
+				&& !setting.Is("OAuthWebServerPort")
+				&& !setting.Is("OAuthWebServerResponse")
+				&& !setting.Is("OAuthWebServerCertStore")
+				&& !setting.Is("OAuthWebServerCertStorePassword")
+				&& !setting.Is("OAuthWebServerCertStoreType")
+				&& !setting.Is("OAuthWebServerCertSubject")
+				&& !setting.Is("OAuthWebServerSSLEnabled")) || setting.Is("OAuthWebServerActive")) {
 				return true;
 			}
 			return false;
@@ -138,98 +138,98 @@ namespace CloudStorage {
 		public string ProcessSetting(ConfigLine setting) {
 			// The expiration can only be read. Writing it is not matched here and falls through to
 			// return "".
-			if (setting.l("OAuthAccessTokenExpiration") && setting.p()) {
-				return e().ToString() ?? "";
+			if (setting.Is("OAuthAccessTokenExpiration") && setting.IsGet()) {
+				return GetExpiresIn().ToString() ?? "";
 			}
-			else if (setting.l("OAuthAuthorizationTokenType")) {
-				if (setting.p()) return this.Z();
-				this.Z(setting.e());
-			} else if (setting.l("OAuthAutomaticRefresh")) {
-				if (setting.p()) return automaticRefresh ? "True" : "False" ;
-				automaticRefresh = setting.g();
-			} else if (setting.l("OAuthBrowserResponseTimeout")) {
-				if (setting.p()) return ey().ToString() ?? "";
-				this.mX(setting.W());
-			} else if (setting.l("OAuthIncludeEmptyRedirectURI")) {
-				if (setting.p()) return eS() ? "True" : "False";
-				this.mH(setting.g());
-			} else if (setting.l("OAuthJWTPayload")) {
-				if (setting.p()) return ek();
-			} else if (setting.l("OAuthJWTXPath")) {
-				if (setting.p()) return eb();
-				this.mS(setting.e());
-			} else if (setting.l("OAuthJWTXText")) { 
-				if (setting.p()) return en();
-			} else if (setting.l("OAuthParamCount")) {
-				if (setting.p()) return n().Count.ToString() ?? "";
-				int count = setting.W();
+			else if (setting.Is("OAuthAuthorizationTokenType")) {
+				if (setting.IsGet()) return this.GetTokenTypeSetting();
+				this.SetTokenTypeSetting(setting.GetValue());
+			} else if (setting.Is("OAuthAutomaticRefresh")) {
+				if (setting.IsGet()) return automaticRefresh ? "True" : "False" ;
+				automaticRefresh = setting.BoolValue();
+			} else if (setting.Is("OAuthBrowserResponseTimeout")) {
+				if (setting.IsGet()) return GetBrowserTimeout().ToString() ?? "";
+				this.SetBrowserTimeout(setting.IntValue());
+			} else if (setting.Is("OAuthIncludeEmptyRedirectURI")) {
+				if (setting.IsGet()) return GetIncludeEmptyRedirect() ? "True" : "False";
+				this.SetIncludeEmptyRedirect(setting.BoolValue());
+			} else if (setting.Is("OAuthJWTPayload")) {
+				if (setting.IsGet()) return GetJwtPayload();
+			} else if (setting.Is("OAuthJWTXPath")) {
+				if (setting.IsGet()) return GetJwtXPath();
+				this.SetJwtXPath(setting.GetValue());
+			} else if (setting.Is("OAuthJWTXText")) { 
+				if (setting.IsGet()) return GetJwtValue();
+			} else if (setting.Is("OAuthParamCount")) {
+				if (setting.IsGet()) return GetExtraParams().Count.ToString() ?? "";
+				int count = setting.IntValue();
 				// The list only grows. A smaller count, or zero, leaves the existing entries in
 				// place.
-				while (count > 0 && n().Count < count) {
-					n().Add(new HeaderField());
+				while (count > 0 && GetExtraParams().Count < count) {
+					GetExtraParams().Add(new HeaderField());
 				}
-			} else if (setting.l("OAuthParamName")) {
-				int index = setting.v();
+			} else if (setting.Is("OAuthParamName")) {
+				int index = setting.getIndex();
 				// A negative index passes this check and reaches the list indexer.
-				if (!(index < n().Count)) return "";
-				if (setting.p()) return ((HeaderField) n()[index]).GetName();
-				((HeaderField) n()[index]).SetName(setting.e());
-			} else if (setting.l("OAuthParamValue")) {
-				int index = setting.v();
-				if (!(index < n().Count)) return "";
-				if (setting.p()) return ((HeaderField) n()[index]).GetValue();
-				((HeaderField) n()[index]).SetValue(setting.e());
-			} else if (setting.l("OAuthPasswordGrantUsername")) {
-				if (setting.p()) return et();
-				this.mR(setting.e());
-			} else if (setting.l("OAuthPKCEChallengeEncoding")) {
-				if (setting.p()) return eX().ToString() ?? "";
-				this.mW(setting.W());
-			} else if (setting.l("OAuthReUseWebServer")) {
-				if (setting.p()) return ef() ? "True" : "False";
-				this.mE(setting.g());
-			} else if (setting.l("OAuthUsePKCE")) {
-				if (setting.p()) return eh() ? "True" : "False";
-				this.mA(setting.g());
-			} else if (setting.l("OAuthWebServerFailedResponse")) {
-				if (setting.p()) return eG();
-				this.mv(setting.e());
-			} else if (setting.l("OAuthWebServerHost")) {
-				if (setting.p()) return eO();
-				this.mN(setting.e());
-			} else if (setting.l("OAuthWebServerPort")) {
-				if (setting.p()) return ed().ToString() ?? "";
-				this.mO(setting.W());
-			} else if (setting.l("OAuthWebServerResponse")) {
-				if (setting.p()) return eI();
-				this.my(setting.e());
-			} else if (setting.l("OAuthWebServerCertStore")) {
+				if (!(index < GetExtraParams().Count)) return "";
+				if (setting.IsGet()) return ((HeaderField) GetExtraParams()[index]).GetName();
+				((HeaderField) GetExtraParams()[index]).SetName(setting.GetValue());
+			} else if (setting.Is("OAuthParamValue")) {
+				int index = setting.getIndex();
+				if (!(index < GetExtraParams().Count)) return "";
+				if (setting.IsGet()) return ((HeaderField) GetExtraParams()[index]).GetValue();
+				((HeaderField) GetExtraParams()[index]).SetValue(setting.GetValue());
+			} else if (setting.Is("OAuthPasswordGrantUsername")) {
+				if (setting.IsGet()) return GetUsername();
+				this.SetUsername(setting.GetValue());
+			} else if (setting.Is("OAuthPKCEChallengeEncoding")) {
+				if (setting.IsGet()) return GetChallengeEncoding().ToString() ?? "";
+				this.SetChallengeEncoding(setting.IntValue());
+			} else if (setting.Is("OAuthReUseWebServer")) {
+				if (setting.IsGet()) return GetReuseWebServer() ? "True" : "False";
+				this.SetReuseWebServer(setting.BoolValue());
+			} else if (setting.Is("OAuthUsePKCE")) {
+				if (setting.IsGet()) return GetUsePkce() ? "True" : "False";
+				this.SetUsePkce(setting.BoolValue());
+			} else if (setting.Is("OAuthWebServerFailedResponse")) {
+				if (setting.IsGet()) return GetWebServerFailedResponse();
+				this.SetWebServerFailedResponse(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerHost")) {
+				if (setting.IsGet()) return GetWebServerHost();
+				this.SetWebServerHost(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerPort")) {
+				if (setting.IsGet()) return GetWebServerPort().ToString() ?? "";
+				this.SetWebServerPort(setting.IntValue());
+			} else if (setting.Is("OAuthWebServerResponse")) {
+				if (setting.IsGet()) return GetWebServerResponse();
+				this.SetWebServerResponse(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerCertStore")) {
 				// The certificate is built only when the subject is set, so the store, password
 				// and type must be set before the subject.
-				if (setting.p()) return ByteArrayHelper.pV(certStore);
-				certStore = ByteArrayHelper.pY(setting.e());
-			} else if (setting.l("OAuthWebServerCertStorePassword")) {
-				if (setting.p()) return certStorePassword;
-				certStorePassword = setting.e();
-			} else if (setting.l("OAuthWebServerCertStoreType")) {
-				if (setting.p()) return certStoreType.ToString() ?? "";
-				certStoreType = setting.W();
-			} else if (setting.l("OAuthWebServerCertSubject")) {
-				if (setting.p()) return certSubject;
-				certSubject = setting.e();
-				this.mk(new Certificate2(certStoreType, certStore, certStorePassword, certSubject));
-			} else if (setting.l("OAuthWebServerSSLEnabled")) {
-				if (setting.p()) return eQ() ? "True" : "False";
-				this.mf(setting.g());
-			} else if (setting.l("OAuthWebServerActive")) {
-				if (setting.p()) return er() ? "True" : "False";
+				if (setting.IsGet()) return ByteArrayHelper.pV(certStore);
+				certStore = ByteArrayHelper.pY(setting.GetValue());
+			} else if (setting.Is("OAuthWebServerCertStorePassword")) {
+				if (setting.IsGet()) return certStorePassword;
+				certStorePassword = setting.GetValue();
+			} else if (setting.Is("OAuthWebServerCertStoreType")) {
+				if (setting.IsGet()) return certStoreType.ToString() ?? "";
+				certStoreType = setting.IntValue();
+			} else if (setting.Is("OAuthWebServerCertSubject")) {
+				if (setting.IsGet()) return certSubject;
+				certSubject = setting.GetValue();
+				this.SetWebServerCertificate(new Certificate2(certStoreType, certStore, certStorePassword, certSubject));
+			} else if (setting.Is("OAuthWebServerSSLEnabled")) {
+				if (setting.IsGet()) return GetWebServerSsl() ? "True" : "False";
+				this.SetWebServerSsl(setting.BoolValue());
+			} else if (setting.Is("OAuthWebServerActive")) {
+				if (setting.IsGet()) return IsWebServerRunning() ? "True" : "False";
 				// Setting the value to true calls QX and setting it to false calls Qf; reading it
 				// returns er().
-				if (setting.g()) {
-					QX();
+				if (setting.BoolValue()) {
+					StartWebServer();
 				}
 				else {
-					Qf();
+					StopWebServer();
 				}
 			} else {
 				return base.VX(setting);

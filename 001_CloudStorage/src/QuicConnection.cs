@@ -131,7 +131,7 @@ namespace CloudStorage
 
 		public async Task SendStringAsync(long streamId, string text)
 		{
-			if (StringUtil2.VH(text)) return;
+			if (StringUtil2.IsNullOrEmpty(text)) return;
 			byte[] data = awn.o(text);
 			await SendDataAsync(streamId, data, 0, data.Length);
 		}
@@ -190,7 +190,7 @@ namespace CloudStorage
 				// activity at tick 100000, the timeout fires once the clock passes 130000. Zeroing
 				// lastActivity before throwing stops the same timeout from being raised again on
 				// the next check.
-				if (idleTimeoutMs + lastActivity < MonotonicClock.v())
+				if (idleTimeoutMs + lastActivity < MonotonicClock.NowMilliseconds())
 				{
 					lastActivity = 0L;
 					throw new ApiException(1005, "Idle timeout");
@@ -200,79 +200,79 @@ namespace CloudStorage
 
 		protected internal override async Task<string> GetOptionAsync(CommandRequest request)
 		{
-			if (request.H("ConnectionTimeout"))
+			if (request.Matches("ConnectionTimeout"))
 			{
-				if (request.a()) return connectionTimeoutSeconds.ToString();
-				connectionTimeoutSeconds = request.J();
+				if (request.IsQuery()) return connectionTimeoutSeconds.ToString();
+				connectionTimeoutSeconds = request.GetInt();
 				return "";
 			}
-			if (request.H("IdleTimeout"))
+			if (request.Matches("IdleTimeout"))
 			{
-				if (request.a()) return localParams.H.ToString();
-				localParams.H = request.J();
+				if (request.IsQuery()) return localParams.H.ToString();
+				localParams.H = request.GetInt();
 				return "";
 			}
-			if (request.H("KeepAlive"))
+			if (request.Matches("KeepAlive"))
 			{
-				if (request.a()) return keepAlive ? "True" : "False";
-				keepAlive = request.T();
+				if (request.IsQuery()) return keepAlive ? "True" : "False";
+				keepAlive = request.GetBool();
 				return "";
 			}
-			if (request.H("LogCongestionControl"))
+			if (request.Matches("LogCongestionControl"))
 			{
-				if (request.a()) return LogCongestion ? "True" : "False";
-				LogCongestion = request.T();
+				if (request.IsQuery()) return LogCongestion ? "True" : "False";
+				LogCongestion = request.GetBool();
 				return "";
 			}
-			if (request.H("LogFlowControl"))
+			if (request.Matches("LogFlowControl"))
 			{
-				if (request.a()) return logFlowControl ? "True" : "False";
-				logFlowControl = request.T();
+				if (request.IsQuery()) return logFlowControl ? "True" : "False";
+				logFlowControl = request.GetBool();
 				return "";
 			}
-			if (request.H("LogRTT"))
+			if (request.Matches("LogRTT"))
 			{
-				if (request.a()) return logRtt ? "True" : "False";
-				logRtt = request.T();
+				if (request.IsQuery()) return logRtt ? "True" : "False";
+				logRtt = request.GetBool();
 				return "";
 			}
-			if (request.H("LogLossDetection"))
+			if (request.Matches("LogLossDetection"))
 			{
-				if (request.a()) return logLossDetection ? "True" : "False";
-				logLossDetection = request.T();
+				if (request.IsQuery()) return logLossDetection ? "True" : "False";
+				logLossDetection = request.GetBool();
 				return "";
 			}
-			if (request.H("LogReceivedPackets"))
+			if (request.Matches("LogReceivedPackets"))
 			{
-				if (request.a()) return logReceivedPackets ? "True" : "False";
-				logReceivedPackets = request.T();
+				if (request.IsQuery()) return logReceivedPackets ? "True" : "False";
+				logReceivedPackets = request.GetBool();
 				return "";
 			}
-			if (request.H("UseBidirectionalStream"))
+			if (request.Matches("UseBidirectionalStream"))
 			{
-				if (request.a()) return useBidirectionalStreams ? "True" : "False";
-				useBidirectionalStreams = request.T();
+				if (request.IsQuery()) return useBidirectionalStreams ? "True" : "False";
+				useBidirectionalStreams = request.GetBool();
 				return "";
 			}
-			if (request.H("MaxCloseDelay"))
+			if (request.Matches("MaxCloseDelay"))
 			{
-				if (request.a()) return maxCloseDelaySeconds.ToString();
-				maxCloseDelaySeconds = request.J();
+				if (request.IsQuery()) return maxCloseDelaySeconds.ToString();
+				maxCloseDelaySeconds = request.GetInt();
 				return "";
 			}
-			if (request.a() && (request.H("SSLNegotiatedVersion") || request.H("SSLNegotiatedCipher") ||
-				request.H("SSLNegotiatedCipherEncAlg") || request.H("SSLNegotiatedCipherSuite") ||
-				request.H("SSLNegotiatedKeySize") || request.H("SSLNegotiatedKeyExchange") ||
-				request.H("SSLNegotiatedKeyExchangeSize")))
+			if (request.IsQuery() && (request.Matches("SSLNegotiatedVersion") || request.Matches("SSLNegotiatedCipher") ||
+				request.Matches("SSLNegotiatedCipherEncAlg") || request.Matches("SSLNegotiatedCipherSuite") ||
+				request.Matches("SSLNegotiatedKeySize") || request.Matches("SSLNegotiatedKeyExchange") ||
+				request.Matches("SSLNegotiatedKeyExchangeSize")))
 			{
 				var info = tls != null ? tls.e() : null;
 				if (info == null) return "";
-				if (request.H("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
+				if (request.Matches("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
 				{
 					return (string)CollectionUtil.D(info, "SSLNegotiatedCipher");
 				}
-				if (!info.ContainsKey(request.n())) return "";
-				return (string)CollectionUtil.D(info, request.n());
+				if (!info.ContainsKey(request.GetName())) return "";
+				return (string)CollectionUtil.D(info, request.GetName());
 			}
 			return await base.ExecuteCommandAsync(request);
 		}
@@ -293,7 +293,7 @@ namespace CloudStorage
 				{
 					// One datagram can carry several coalesced packets, so parsing continues until
 					// the reader is empty.
-					while (reader.a() > 0)
+					while (reader.GetRemaining() > 0)
 					{
 						// Until 1-RTT keys exist, packets whose keys are not derived yet cannot be
 						// decrypted. The whole datagram is copied and kept, and the rest of it is
@@ -325,7 +325,7 @@ namespace CloudStorage
 						{
 							// A parse failure drops only the remainder of this datagram. The
 							// connection stays up and the error goes to the error hook.
-							ReportError(ApiException.n(ex), "Failed to parse the received packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the received packet: " + ApiException.ErrorMessage(ex));
 							break;
 						}
 						await ProcessFramesAsync(packet);
@@ -335,7 +335,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				D(ex);
+				SetPendingError(ex);
 			}
 		}
 
@@ -352,9 +352,9 @@ namespace CloudStorage
 					// The default handshake deadline is 60 seconds. ConnectionTimeout, when
 					// positive, overrides it, and otherwise a positive base timeout does. For
 					// example, ConnectionTimeout = 10 gives a deadline of now + 10000 ms.
-					long deadline = MonotonicClock.v() + 60000L;
-					if (connectionTimeoutSeconds > 0) deadline = MonotonicClock.v() + connectionTimeoutSeconds * 1000;
-					else if (o() > 0) deadline = MonotonicClock.v() + o() * 1000;
+					long deadline = MonotonicClock.NowMilliseconds() + 60000L;
+					if (connectionTimeoutSeconds > 0) deadline = MonotonicClock.NowMilliseconds() + connectionTimeoutSeconds * 1000;
+					else if (o() > 0) deadline = MonotonicClock.NowMilliseconds() + o() * 1000;
 					connectionState = 1;
 					// The sender loop is started only once per activation, so reconnecting while
 					// still active reuses the running loop.
@@ -366,7 +366,7 @@ namespace CloudStorage
 					await SendClientHelloAsync(null);
 					// The connected state (4) is set from frame processing when HANDSHAKE_DONE
 					// arrives. This loop only waits for that state or for the deadline.
-					while (!IsConnected() && MonotonicClock.v() < deadline)
+					while (!IsConnected() && MonotonicClock.NowMilliseconds() < deadline)
 					{
 						await k();
 					}
@@ -448,7 +448,7 @@ namespace CloudStorage
 						// Only error code 135 is treated as a temporary refusal: the loop waits
 						// until the stream reports Z and then retries. Every other error
 						// propagates to the caller.
-						if (error.U() != 135) throw error;
+						if (error.GetCode() != 135) throw error;
 						while (!stream.Z())
 						{
 							await k();
@@ -502,8 +502,8 @@ namespace CloudStorage
 				// of 1500 ms gives 4500 ms, which is capped to 3000 ms by the default of 3.
 				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().O);
 				if (maxCloseDelaySeconds >= 0 && closeDelay > maxCloseDelaySeconds * 1000) closeDelay = maxCloseDelaySeconds * 1000;
-				long deadline = closeDelay + MonotonicClock.v();
-				while (MonotonicClock.v() < deadline)
+				long deadline = closeDelay + MonotonicClock.NowMilliseconds();
+				while (MonotonicClock.NowMilliseconds() < deadline)
 				{
 					await k();
 				}
@@ -570,7 +570,7 @@ namespace CloudStorage
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
 				var expectedTag = tls.e(originalId, token);
-				if (!ByteBuffer3.S(tag, expectedTag))
+				if (!ByteBuffer3.BytesEqual(tag, expectedTag))
 				{
 					OnRetryFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
 					return;
@@ -610,7 +610,7 @@ namespace CloudStorage
 						// An ACK arriving in space 1 (Handshake) marks the handshake as
 						// acknowledged, which makes IsAppDataReady true before 1-RTT keys exist.
 						if (packet.uh() == 1) handshakeAcked = true;
-						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.v());
+						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
 						break;
 					case 3:
 						ReportError(1999, "Receive unsupported frame: ACK_ECN");
@@ -891,7 +891,7 @@ namespace CloudStorage
 			// the next ack-eliciting send also restarts it once.
 			if (idleTimeoutMs > 0L)
 			{
-				lastActivity = MonotonicClock.v();
+				lastActivity = MonotonicClock.NowMilliseconds();
 				lastAckElicitingTicks = lastActivity;
 			}
 		}
@@ -994,7 +994,7 @@ namespace CloudStorage
 				// and 30000 ms after the last activity.
 				if (!sent && idleTimeoutMs > 0L && lastActivity > 0L && keepAlive)
 				{
-					long remaining = idleTimeoutMs + lastActivity - MonotonicClock.v();
+					long remaining = idleTimeoutMs + lastActivity - MonotonicClock.NowMilliseconds();
 					if (remaining > 0L && remaining < 1000L)
 					{
 						sent = await TrySendPacketAsync(2, true);
@@ -1031,7 +1031,7 @@ namespace CloudStorage
 			if (timer == 0L) return 20;
 			// The result can be zero or negative, in which case the loop runs again without
 			// sleeping.
-			return Math.Min(20, (int)(MonotonicClock.v() - timer));
+			return Math.Min(20, (int)(MonotonicClock.NowMilliseconds() - timer));
 		}
 
 		private async Task<bool> TrySendPacketAsync(int space, bool probe)
@@ -1282,7 +1282,7 @@ namespace CloudStorage
 		private void CheckLossTimer()
 		{
 			long timer = packetNumbers.lossDetectionTimer;
-			if (timer > 0L && MonotonicClock.v() > timer)
+			if (timer > 0L && MonotonicClock.NowMilliseconds() > timer)
 			{
 				packetNumbers.OnLossDetectionTimeout();
 			}
@@ -1363,7 +1363,7 @@ namespace CloudStorage
 				// the socket here.
 				if (options != null)
 				{
-					var data = packetWriter.l();
+					var data = packetWriter.ToArray();
 					await options.x(data, GetRemoteHost(), GetLocalPort());
 				}
 				else
@@ -1378,12 +1378,12 @@ namespace CloudStorage
 							{
 								await k();
 							}
-							await SendSegmentAsync(packetWriter.I(), 0, packetWriter.v());
+							await SendSegmentAsync(packetWriter.GetArray(), 0, packetWriter.GetLength());
 							break;
 						}
 						catch (ApiException ex)
 						{
-							if (ex.U() == 135)
+							if (ex.GetCode() == 135)
 							{
 								canSend = false;
 							}
@@ -1399,7 +1399,7 @@ namespace CloudStorage
 				// period. Clearing the marker keeps later sends from extending it.
 				if (lastAckElicitingTicks > 0L && packet.b())
 				{
-					lastActivity = MonotonicClock.v();
+					lastActivity = MonotonicClock.NowMilliseconds();
 					lastAckElicitingTicks = 0L;
 				}
 			}
@@ -1771,7 +1771,7 @@ namespace CloudStorage
 						}
 						catch (Exception ex)
 						{
-							ReportError(ApiException.n(ex), "Failed to parse the queued handshake packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the queued handshake packet: " + ApiException.ErrorMessage(ex));
 						}
 					}
 					pendingHandshakePackets.Clear();
@@ -1792,7 +1792,7 @@ namespace CloudStorage
 						}
 						catch (Exception ex)
 						{
-							ReportError(ApiException.n(ex), "Failed to parse the queued App packet: " + ApiException.b(ex));
+							ReportError(ApiException.ErrorCode(ex), "Failed to parse the queued App packet: " + ApiException.ErrorMessage(ex));
 						}
 					}
 					pendingAppPackets.Clear();

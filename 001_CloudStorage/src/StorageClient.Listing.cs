@@ -20,18 +20,18 @@ namespace CloudStorage {
       TextBuffer2 Request = new TextBuffer2();
       AppendResourcePath("", FolderPath, Request);
       if (!ContainsHeader(AdditionalHeaders, "fields")) {
-        jR("fields", defaultResourceFields.GetText());
+        AddHeader("fields", defaultResourceFields.GetText());
       }
       try {
         ddb = true;
-        await T(Request.GetText(), 1, "");
+        await SendCommandAsync(Request.GetText(), 1, "");
       }
       catch (ApiException ApiError) {
         // On error 702 the same request is retried once with "/trash" appended; any other error is
         // rethrown unchanged.
-        if (ApiError.U() == 702) {
+        if (ApiError.GetCode() == 702) {
           Request.Append("/trash");
-          await T(Request.GetText(), 1, "");
+          await SendCommandAsync(Request.GetText(), 1, "");
         }
         else {
           throw;
@@ -52,10 +52,10 @@ namespace CloudStorage {
         case 2:
           AppendResourcePath("/items", FolderId, Request);
           if (maxResults > 0) {
-            jI("limit", maxResults);
+            AddHeaderInt("limit", maxResults);
           }
           if (Mode == 0) {
-            jR("usemarker", "true");
+            AddHeader("usemarker", "true");
           }
           // A page token is sent only when the last listing used this same mode, so a marker saved
           // by one mode is never reused by another.
@@ -63,21 +63,21 @@ namespace CloudStorage {
           if (HasMore) {
             // Mode 0 pages with a marker and mode 2 with an offset, both held in V; dda decides
             // whose token it is.
-            jR(Mode == 0 ? "marker" : "offset", V.GetText());
+            AddHeader(Mode == 0 ? "marker" : "offset", V.GetText());
           }
           break;
         case 1:
           Request.Set("https://api.box.com/2.0/search"
             );
-          jR("query"
+          AddHeader("query"
             , FolderId);
           if (maxSearchResults > 0) {
-            jI("limit", maxSearchResults
+            AddHeaderInt("limit", maxSearchResults
               );
           }
           HasMore = dcr.Length() > 0;
           if (HasMore) {
-            jR("offset", dcr.GetText()
+            AddHeader("offset", dcr.GetText()
               );
           }
           // Strips every "d:" from the ancestor folder filter value before the search is sent.
@@ -85,31 +85,31 @@ namespace CloudStorage {
           if (AncestorIndex > -1) {
             QueryParam Ancestor = (QueryParam)folderItems[AncestorIndex];
             TextBuffer2 AncestorRequest = new TextBuffer2();
-            AncestorRequest.Set(Ancestor.I());
+            AncestorRequest.Set(Ancestor.GetValue());
             AncestorRequest.Replace("d:", "");
-            Ancestor.e(AncestorRequest.GetText());
+            Ancestor.SetValue(AncestorRequest.GetText());
           }
           break;
         case 3:
           AppendResourcePath("/versions"
             , FolderId, Request);
           if (maxResults > 0) {
-            jI("limit", maxResults
+            AddHeaderInt("limit", maxResults
               );
           }
           HasMore = dcu.Length() > 0;
           if (HasMore) {
-            jR("offset", dcu.GetText()
+            AddHeader("offset", dcu.GetText()
               );
           }
           break;
       }
       // Version listings are sent without the "fields" parameter.
       if (Mode != 3) {
-        jR("fields", defaultResourceFields.GetText());
+        AddHeader("fields", defaultResourceFields.GetText());
       }
       skipQueryParameters = true;
-      await T(Request.GetText(), 1, "");
+      await SendCommandAsync(Request.GetText(), 1, "");
       // Keeps previously read entries only when this call continues the same listing mode with a
       // page token; a new mode or a first page starts from an empty buffer.
       if (!(AccumulatePages && dda == Mode) || !HasMore) {
@@ -119,11 +119,11 @@ namespace CloudStorage {
       await LoadEntries(Mode == 3 ? FolderId : "");
       switch (Mode) {
         case 0:
-          bool HasMoreResult = await l("/json/next_marker"
+          bool HasMoreResult = await TrySelectAsync("/json/next_marker"
             );
           // Stores the next marker when one is present and pJ() is false; otherwise stores an
           // empty string, which ends marker paging.
-          q(HasMoreResult && !pJ() ? ((ClientBase)this).I() : "");
+          q(HasMoreResult && !pJ() ? ((ClientBase)this).GetResponseText() : "");
           break;
         case 1:
           await UpdatePagingAsync(dcr);
@@ -143,69 +143,69 @@ namespace CloudStorage {
     /// leave the sink untouched.
     /// </summary>
     internal async Task LoadUserInfo(IUserInfoSink Sink) {
-      bool HasAddress = await l("/json/address");
+      bool HasAddress = await TrySelectAsync("/json/address");
       if (HasAddress) {
-        Sink.U(((ClientBase)this).I());
+        Sink.U(((ClientBase)this).GetResponseText());
       }
-      bool HasCreatedAt = await l("/json/created_at");
+      bool HasCreatedAt = await TrySelectAsync("/json/created_at");
       if (HasCreatedAt) {
-        Sink.b(((ClientBase)this).I());
+        Sink.b(((ClientBase)this).GetResponseText());
       }
-      bool HasLogin = await l("/json/login");
+      bool HasLogin = await TrySelectAsync("/json/login");
       if (HasLogin) {
-        Sink.T(((ClientBase)this).I());
+        Sink.T(((ClientBase)this).GetResponseText());
       }
-      bool HasEnterpriseId = await l("/json/enterprise/id");
+      bool HasEnterpriseId = await TrySelectAsync("/json/enterprise/id");
       if (HasEnterpriseId) {
-        Sink.l(((ClientBase)this).I());
+        Sink.l(((ClientBase)this).GetResponseText());
       }
-      bool HasId = await l("/json/id");
+      bool HasId = await TrySelectAsync("/json/id");
       if (HasId) {
-        Sink.r(((ClientBase)this).I());
+        Sink.r(((ClientBase)this).GetResponseText());
       }
-      bool HasMaxUploadSize = await l("/json/max_upload_size");
+      bool HasMaxUploadSize = await TrySelectAsync("/json/max_upload_size");
       if (HasMaxUploadSize) {
-        Sink.v(((ClientBase)this).Z());
+        Sink.v(((ClientBase)this).GetResponseLong());
       }
-      bool HasModifiedAt = await l("/json/modified_at");
+      bool HasModifiedAt = await TrySelectAsync("/json/modified_at");
       if (HasModifiedAt) {
-        Sink.I(((ClientBase)this).I());
+        Sink.I(((ClientBase)this).GetResponseText());
       }
-      bool HasName = await l("/json/name");
+      bool HasName = await TrySelectAsync("/json/name");
       if (HasName) {
-        Sink.a(((ClientBase)this).I());
+        Sink.a(((ClientBase)this).GetResponseText());
       }
-      bool HasPhone = await l("/json/phone");
+      bool HasPhone = await TrySelectAsync("/json/phone");
       if (HasPhone) {
-        Sink.x(((ClientBase)this).I());
+        Sink.x(((ClientBase)this).GetResponseText());
       }
-      bool HasRole = await l("/json/role");
+      bool HasRole = await TrySelectAsync("/json/role");
       if (HasRole) {
-        Sink.W(GetAdminRole(((ClientBase)this).I()));
+        Sink.W(GetAdminRole(((ClientBase)this).GetResponseText()));
       }
-      bool HasStatus = await l("/json/status");
+      bool HasStatus = await TrySelectAsync("/json/status");
       if (HasStatus) {
-        Sink.H(GetDeleteRestriction(((ClientBase)this).I()));
+        Sink.H(GetDeleteRestriction(((ClientBase)this).GetResponseText()));
       }
-      bool HasTags = await l("/json/my_tags");
+      bool HasTags = await TrySelectAsync("/json/my_tags");
       if (HasTags) {
         StringList2 TagList = new StringList2();
         M(TagList);
         WriteJoinedValues(TagList, ",", tempBuilder2);
         Sink.K(tempBuilder2.GetText());
       }
-      bool HasSpaceAmount = await l("/json/space_amount");
+      bool HasSpaceAmount = await TrySelectAsync("/json/space_amount");
       if (HasSpaceAmount) {
-        Sink.Y(((ClientBase)this).Z());
+        Sink.Y(((ClientBase)this).GetResponseLong());
       }
-      bool HasSpaceUsed = await l("/json/space_used");
+      bool HasSpaceUsed = await TrySelectAsync("/json/space_used");
       if (HasSpaceUsed) {
-        Sink.J(((ClientBase)this).Z());
+        Sink.J(((ClientBase)this).GetResponseLong());
       }
     }
     internal async Task LoadEntries(System.String FolderId) {
       TextBuffer2 Request = new TextBuffer2();
-      v("/json/entries");
+      SelectPath("/json/entries");
       int EntryCount = ((ClientBase)this).C();
       int Index;
       // Entries are numbered from 1 in the path.
@@ -216,7 +216,7 @@ namespace CloudStorage {
         Q(Request.GetText(), "/type");
         // Entries of type "web_link" are skipped; all others are read, kept in dcd and reported
         // through an event.
-        if (CompareNames("web_link", ((ClientBase)this).I()) != 0) {
+        if (CompareNames("web_link", ((ClientBase)this).GetResponseText()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
           await ParseResourceAsync(Request.GetText(), Entry);

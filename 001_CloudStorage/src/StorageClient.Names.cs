@@ -30,8 +30,8 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinkPassword { get { return createLinkPassword; } }
 		private TextBuffer2 sharedLinkUnsharedAt { get { return createLinkExpiration; } }
 		private bool computeContentMd5 { get { return hashSimpleUploads; } }
-		private JsonBodyWriter jsonWriter { get { return dud; } }
-		private JsonBodyReader jsonParser { get { return due; } }
+		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
+		private JsonBodyReader jsonParser { get { return JsonDocument; } }
 
 		private void q(string value) { V.Set(value); }
 		private int StringLength(string value) { return GetLength(value); }
@@ -55,16 +55,16 @@ namespace CloudStorage {
 		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
 		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
 		private void ResetResponse() { r(); }
-		private string GetNodeValue() { return I(); }
-		private Task<bool> HasNodeAsync(string path) { return l(path); }
-		private Task<bool> HasJsonValueAsync(string path) { return l(path); }
+		private string GetNodeValue() { return GetResponseText(); }
+		private Task<bool> HasNodeAsync(string path) { return TrySelectAsync(path); }
+		private Task<bool> HasJsonValueAsync(string path) { return TrySelectAsync(path); }
 		/// <summary>True when the value at path is there and is a whole number; it is then selected.</summary>
 		private async Task<bool> HasJsonIntegerAsync(string path) {
-			if (!await l(path)) return false;
+			if (!await TrySelectAsync(path)) return false;
 			long number;
-			return long.TryParse(I(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
+			return long.TryParse(GetResponseText(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out number);
 		}
-		private int GetJsonInt() { return g(); }
+		private int GetJsonInt() { return GetResponseInt(); }
 		private void SelectJsonPath(string path) { SelectPath(path); }
 		/// <summary>Selects sub under prefix of the response.</summary>
 		private void Q(string prefix, string sub) { SelectPath(prefix + sub); }
@@ -75,18 +75,18 @@ namespace CloudStorage {
 		private void BuildErrorMessage(TextBuffer2 output) { ReadBodyText(output); }
 		private Task ReadResponseAsync(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
 		private Task TransferAsync(string url, int method, string body, bool readBody) { return SendRequestAsync2(url, method, body, readBody); }
-		private Task SendRequestAsync(string url, int method, string body) { return T(url, method, body); }
-		private Task WritePropertyAsync(string name, string value) { return i(name, value); }
-		private Task WriteStringAsync(string name, string value) { return i(name, value); }
+		private Task SendRequestAsync(string url, int method, string body) { return SendCommandAsync(url, method, body); }
+		private Task WritePropertyAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
+		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }
 		private Task WriteValuePropertyAsync(string name, string value, int type) { return f(name, value, type); }
 		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }
 		private Task WriteBoolPropertyAsync(string name, bool value) { return R(name, value); }
 		private Task WriteNullAsync(string name) { return f(name, "null", 1); }
-		private Task WriteArrayAsync(string name, StringList2 values, int type) { return dud.WriteArrayAsync(name, values, type); }
+		private Task WriteArrayAsync(string name, StringList2 values, int type) { return JsonBody.WriteArrayAsync(name, values, type); }
 		/// <summary>The selected JSON array's values.</summary>
 		private void M(StringList2 values) {
-			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.b(node.Z());
+			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.Add(node.Z());
 		}
 		/// <summary>A content digest of data (or the file): SHA-1, base64 unless hex, as Box's Digest and Content-MD5 take it.</summary>
 		private void ComputeDigest(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) {

@@ -11,7 +11,7 @@ namespace CloudStorage {
 		{
 			TextBuffer2 buffer = new TextBuffer2();
 			this.Q(prefix, "/type");
-			buffer.Set(base.I());
+			buffer.Set(base.GetResponseText());
 			if (buffer.EqualsIgnoreCase("file_version") || buffer.StartsWith("file"))
 			{
 				item.ps(0);
@@ -24,133 +24,133 @@ namespace CloudStorage {
 				}
 				item.ps(1);
 			}
-			if (await this.t(prefix, "/content_created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_created_at") && !this.pJ())
 			{
-				item.p(base.I());
+				item.p(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/content_modified_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_modified_at") && !this.pJ())
 			{
-				item.v(base.I());
+				item.v(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/created_by/login"))
+			if (await this.TrySelectAsync(prefix, "/created_by/login"))
 			{
-				item.a(base.I());
+				item.a(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/created_at") && !this.pJ())
 			{
-				item.q(base.I());
+				item.q(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/description"))
+			if (await this.TrySelectAsync(prefix, "/description"))
 			{
-				item.l(base.I());
+				item.l(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/etag") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/etag") && !this.pJ())
 			{
-				item.D(base.I());
+				item.D(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/expires_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/expires_at") && !this.pJ())
 			{
-				item.U(base.I());
+				item.U(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/sha1"))
+			if (await this.TrySelectAsync(prefix, "/sha1"))
 			{
-				item.o(base.I());
+				item.o(base.GetResponseText());
 			}
 			// For a file_version, the raw id goes to py. Otherwise it goes through
 			// BuildResourceId, whose flag depends on item.bl(). This step must therefore stay
 			// after the type step.
-			if (await this.t(prefix, "/id"))
+			if (await this.TrySelectAsync(prefix, "/id"))
 			{
 				if (buffer.EqualsIgnoreCase("file_version"))
 				{
-					item.py(base.I());
+					item.py(base.GetResponseText());
 				}
 				else
 				{
-					item.F(this.BuildResourceId(base.I(), item.bl() == 0));
+					item.F(this.BuildResourceId(base.GetResponseText(), item.bl() == 0));
 				}
 			}
-			if (await this.t(prefix, "/modified_by/login"))
+			if (await this.TrySelectAsync(prefix, "/modified_by/login"))
 			{
-				item.T(base.I());
+				item.T(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/modified_at"))
+			if (await this.TrySelectAsync(prefix, "/modified_at"))
 			{
-				item.e(base.I());
+				item.e(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/name"))
+			if (await this.TrySelectAsync(prefix, "/name"))
 			{
-				item.Z(base.I());
+				item.Z(base.GetResponseText());
 			}
-			if (await this.t(prefix, "/owned_by/login"))
+			if (await this.TrySelectAsync(prefix, "/owned_by/login"))
 			{
-				item.pm(base.I());
+				item.pm(base.GetResponseText());
 			}
 			// The parent id is always built with the file flag set to false.
-			if (await this.t(prefix, "/parent/id"))
+			if (await this.TrySelectAsync(prefix, "/parent/id"))
 			{
-				item.pp(this.BuildResourceId(base.I(), false));
+				item.pp(this.BuildResourceId(base.GetResponseText(), false));
 			}
-			if (await this.t(prefix, "/purged_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/purged_at") && !this.pJ())
 			{
-				item.pv(base.I());
+				item.pv(base.GetResponseText());
 			}
 			// The shared-link fields below are read only when this outer check passes.
-			if (await this.t(prefix, "/shared_link") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/shared_link") && !this.pJ())
 			{
-				if (await this.t(prefix, "/shared_link/url"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/url"))
 				{
-					item.pc(base.I());
+					item.pc(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/effective_access"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/effective_access"))
 				{
-					item.pa(this.GetCollaborationRole(base.I()));
+					item.pa(this.GetCollaborationRole(base.GetResponseText()));
 				}
-				if (await this.t(prefix, "/shared_link/permissions/can_download"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/permissions/can_download"))
 				{
 					item.pj(base.v());
 				}
-				if (await this.t(prefix, "/shared_link/download_url") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/download_url") && !this.pJ())
 				{
-					item.pN(base.I());
+					item.pN(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/unshared_at") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/unshared_at") && !this.pJ())
 				{
-					item.pR(base.I());
+					item.pR(base.GetResponseText());
 				}
-				if (await this.t(prefix, "/shared_link/is_password_enabled"))
+				if (await this.TrySelectAsync(prefix, "/shared_link/is_password_enabled"))
 				{
 					item.pq(base.v());
 				}
 			}
-			if (await this.t(prefix, "/size"))
+			if (await this.TrySelectAsync(prefix, "/size"))
 			{
-				item.pl(base.Z());
+				item.pl(base.GetResponseLong());
 			}
-			if (await this.t(prefix, "/sync_state"))
+			if (await this.TrySelectAsync(prefix, "/sync_state"))
 			{
-				item.pD(this.GetSyncState(base.I()));
+				item.pD(this.GetSyncState(base.GetResponseText()));
 			}
-			if (await this.t(prefix, "/tags"))
+			if (await this.TrySelectAsync(prefix, "/tags"))
 			{
 				StringList2 tags = new StringList2();
 				this.M(tags);
 				this.WriteJoinedValues(tags, ",", buffer);
 				item.pw(buffer.GetText());
 			}
-			if (await this.t(prefix, "/item_status"))
+			if (await this.TrySelectAsync(prefix, "/item_status"))
 			{
-				item.pU(CompareNames("active", base.I()) != 0);
+				item.pU(CompareNames("active", base.GetResponseText()) != 0);
 			}
-			if (await this.t(prefix, "/trashed_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/trashed_at") && !this.pJ())
 			{
-				item.pi(base.I());
+				item.pi(base.GetResponseText());
 			}
 			// This runs last, so its value replaces any value stored by the file_version /id step
 			// above.
-			if (await this.t(prefix, "/file_version/id"))
+			if (await this.TrySelectAsync(prefix, "/file_version/id"))
 			{
-				item.py(base.I());
+				item.py(base.GetResponseText());
 			}
 		}
 	
@@ -160,13 +160,13 @@ namespace CloudStorage {
 		/// </summary>
 		protected async Task<string> ParseResourceIdAsync(bool isFile)
 		{
-			if (await this.l("/json/id"))
+			if (await this.TrySelectAsync("/json/id"))
 			{
-				return this.BuildResourceId(base.I(), isFile);
+				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}
-			if (await this.t("/json/entries", "/[1]/id"))
+			if (await this.TrySelectAsync("/json/entries", "/[1]/id"))
 			{
-				return this.BuildResourceId(base.I(), isFile);
+				return this.BuildResourceId(base.GetResponseText(), isFile);
 			}
 			throw new ApiException(600, "Cannot parse resource Id from response.");
 		}
@@ -175,7 +175,7 @@ namespace CloudStorage {
 		{
 			this.skipQueryParameters = true;
 			this.LX("application/json");
-			await this.T(requestPath, 2, requestBody);
+			await this.SendCommandAsync(requestPath, 2, requestBody);
 			this.ReadSessionInfo();
 		}
 	
@@ -186,7 +186,7 @@ namespace CloudStorage {
 		private async Task ListUploadedFragmentsAsync(TextBuffer2 parts)
 		{
 			TextBuffer2 url = new TextBuffer2();
-			this.jy(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
+			this.CheckNotEmpty(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
 			url.Set(this.sessionEndpointsStatus.GetText());
 			url.Append("/parts");
 			this.LX("");
@@ -198,10 +198,10 @@ namespace CloudStorage {
 				// The first request carries no offset because page starts empty.
 				if (page.Length() > 0)
 				{
-					this.jR("offset", page.GetText());
+					this.AddHeader("offset", page.GetText());
 				}
-				await this.T(url.GetText(), 1, "");
-				this.due.e(true);
+				await this.SendCommandAsync(url.GetText(), 1, "");
+				this.JsonDocument.e(true);
 				if (!await this.c("/json/entries", page))
 				{
 					throw new ApiException(600, "Failed to commit resumable upload.");

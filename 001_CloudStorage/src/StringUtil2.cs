@@ -10,31 +10,25 @@ namespace CloudStorage {
 	/// </summary>
 	internal static partial class StringUtil2 {
 		// ---- byte copies ----
-		public static byte[] U(byte[] data, int offset, int count) {
+		public static byte[] Copy(byte[] data, int offset, int count) {
 			if (data == null) return new byte[0];
 			byte[] r = new byte[count]; Buffer.BlockCopy(data, offset, r, 0, count); return r;
 		}
-		public static byte[] Copy(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] CopyOf(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] CopyRange(byte[] data, int offset, int count) { return U(data, offset, count); }
-		public static byte[] W(byte[] data) { return data == null ? new byte[0] : U(data, 0, data.Length); }
+		public static byte[] CopyOf(byte[] data, int offset, int count) { return Copy(data, offset, count); }
+		public static byte[] CopyRange(byte[] data, int offset, int count) { return Copy(data, offset, count); }
+		public static byte[] W(byte[] data) { return data == null ? new byte[0] : Copy(data, 0, data.Length); }
 		public static byte[] EmptyIfNull(byte[] data) { return data ?? new byte[0]; }
-		public static bool mg(byte[] a, byte[] b) { return ByteBuffer3.S(a, b); }
+		public static bool mg(byte[] a, byte[] b) { return ByteBuffer3.BytesEqual(a, b); }
 		/// <summary>The big-endian number in data[offset, offset+count).</summary>
 		public static int I(byte[] data, int offset, int count) { int r = 0; for (int i = 0; i < count; i++) r = r << 8 | data[offset + i]; return r; }
 
 		// ---- strings ----
 		public static bool IsEmpty(string text) { return string.IsNullOrEmpty(text); }
 		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
-		public static bool VH(string text) { return string.IsNullOrEmpty(text); }
 		public static bool EqualsIgnoreCase(string a, string b) { return string.Equals(a, b, StringComparison.OrdinalIgnoreCase); }
-		public static bool my(string a, string b) { return EqualsIgnoreCase(a, b); }
 		/// <summary>The chars from start up to (not including) end.</summary>
-		public static string K(string text, int start, int end) { return text.Substring(start, end - start); }
-		public static string Substring(string text, int start, int end) { return K(text, start, end); }
+		public static string Substring(string text, int start, int end) { return text.Substring(start, end - start); }
 		public static string SubstringFrom(string text, int start) { return start >= text.Length ? "" : text.Substring(start); }
-		public static string md(string text, int start) { return SubstringFrom(text, start); }
-		public static string r(string text) { return text == null ? "" : text.Trim(); }
 		public static string Normalize(string text) { return text == null ? "" : text.Trim(); }
 		/// <summary>Splits on separator; trim trims the parts, and empty parts are kept only when keepEmpty.</summary>
 		public static string[] J(string text, string separator, bool trim, bool keepEmpty) {
@@ -46,10 +40,8 @@ namespace CloudStorage {
 			}
 			return parts.ToArray();
 		}
-		public static string[] x(string text, string separator, bool trim) { return J(text, separator, trim, false); }
 		public static string[] Split(string text, string separator, bool trim) { return J(text, separator, trim, false); }
 		public static string[] Split(string text, string separator) { return J(text, separator, false, false); }
-		public static string[] mf(string text, string separator) { return J(text, separator, false, false); }
 		public static long VD(string text) { return TextFormat.ParseLong(text); }
 		/// <summary>Parses a hexadecimal number (a yEnc CRC); throws when it is not one.</summary>
 		public static long VT(string text) { return long.Parse((text ?? "").Trim(), NumberStyles.AllowHexSpecifier, CultureInfo.InvariantCulture); }
@@ -86,10 +78,8 @@ namespace CloudStorage {
 		public static string r() { return "----------" + Guid.NewGuid().ToString("N"); }
 		public static string J(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
 		public static byte[] GetBytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
-		public static byte[] Vf(string text) { return GetBytes(text); }
-		public static string VY(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
-		public static string Vb(byte[] data) { return VY(data); }
-		public static string GetString(byte[] data) { return VY(data); }
+		public static string GetString(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
+		public static string Vb(byte[] data) { return GetString(data); }
 		public static string GetString(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
 		public static string GetString(byte[] data, int offset, int count) { return data == null ? "" : Encoding.UTF8.GetString(data, offset, count); }
 		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
@@ -151,7 +141,7 @@ namespace CloudStorage {
 		// ---- codec formats by number ----
 		/// <summary>Encodes data[offset, offset+count) in the codec format; urlSafe/line breaks as the format gives.</summary>
 		public static byte[] v(int format, byte[] data, int offset, int count, bool lineBreaks) {
-			byte[] part = U(data, offset, count);
+			byte[] part = Copy(data, offset, count);
 			switch (format) {
 			case 1: return g(part, lineBreaks);
 			case 3: return Encoding.ASCII.GetBytes(TextFormat.UrlEncode(TextFormat.Raw(part, 0, part.Length)));

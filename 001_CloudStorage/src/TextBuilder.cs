@@ -10,17 +10,13 @@ namespace CloudStorage {
 		public TextBuilder(int capacity) { sb = new StringBuilder(Math.Max(0, capacity)); }
 		public TextBuilder(string text) { sb = new StringBuilder(text); }
 
-		public void Append(string text) { sb.Append(text); }
-		public void Append(char c) { sb.Append(c); }
-		public TextBuilder uz(string text) { sb.Append(text); return this; }
-		public TextBuilder uz(char c) { sb.Append(c); return this; }
+		public TextBuilder Append(string text) { sb.Append(text); return this; }
+		public TextBuilder Append(char c) { sb.Append(c); return this; }
 		/// <summary>Inserts chars at index.</summary>
-		public void W(int index, char[] chars) { sb.Insert(index, chars); }
+		public void Insert(int index, char[] chars) { sb.Insert(index, chars); }
 		public void SetLength(int length) { sb.Length = length; }
-		public void M(int length) { sb.Length = length; }
-		public int x() { return sb.Length; }
+		public int GetLength() { return sb.Length; }
 		public string GetText() { return sb.ToString(); }
-		public string M() { return sb.ToString(); }
 		public override string ToString() { return sb.ToString(); }
 	}
 
@@ -32,14 +28,14 @@ namespace CloudStorage {
 		public CharBuffer(int capacity) { sb = new StringBuilder(Math.Max(0, capacity)); }
 		public CharBuffer(string text) { sb = new StringBuilder(text); }
 
-		public void PO(string text) { sb.Append(text); }
-		public void PO(char c) { sb.Append(c); }
+		public void Append(string text) { sb.Append(text); }
+		public void Append(char c) { sb.Append(c); }
 		/// <summary>Inserts chars at index.</summary>
-		public void r(int index, char[] chars) { sb.Insert(index, chars); }
+		public void Insert(int index, char[] chars) { sb.Insert(index, chars); }
 		/// <summary>Sets the length (0 empties it).</summary>
-		public void D(int length) { sb.Length = length; }
-		public int v() { return sb.Length; }
-		public string M() { return sb.ToString(); }
+		public void SetLength(int length) { sb.Length = length; }
+		public int GetLength() { return sb.Length; }
+		public string GetText() { return sb.ToString(); }
 		public override string ToString() { return sb.ToString(); }
 	}
 
@@ -52,9 +48,7 @@ namespace CloudStorage {
 		public NameValuePair(string name, string value) { this.name = name ?? ""; this.value = value ?? ""; }
 
 		public string GetName() { return name; }
-		public string b() { return name; }
 		public string GetValue() { return value; }
-		public string n() { return value; }
 		public void SetName(string text) { name = text ?? ""; }
 		public void SetValue(string text) { value = text ?? ""; }
 		/// <summary>Orders by name, then value (ordinal; case-insensitive unless caseSensitive).</summary>
@@ -73,15 +67,15 @@ namespace CloudStorage {
 		public QueryParam() { }
 		public QueryParam(string name, string value) { this.name = name ?? ""; this.value = value ?? ""; }
 
-		public string x() { return name; }
-		public string I() { return value; }
-		public void v(string text) { name = text ?? ""; }
-		public void e(string text) { value = text ?? ""; }
-		public void M(int number) { value = number.ToString(); }
+		public string GetName() { return name; }
+		public string GetValue() { return value; }
+		public void SetName(string text) { name = text ?? ""; }
+		public void SetValue(string text) { value = text ?? ""; }
+		public void SetValue(int number) { value = number.ToString(); }
 		/// <summary>Takes "name: value" from a header line split at colon (both trimmed).</summary>
-		public void C(string line, int colon) { name = line.Substring(0, colon).Trim(); value = line.Substring(colon + 1).Trim(); }
+		public void SetFromLine(string line, int colon) { name = line.Substring(0, colon).Trim(); value = line.Substring(colon + 1).Trim(); }
 		/// <summary>Appends to the value (a folded header's continuation).</summary>
-		public void l(string text) { value += text; }
-		public void a(long number) { value = number.ToString(); }
+		public void AppendValue(string text) { value += text; }
+		public void SetValue(long number) { value = number.ToString(); }
 	}
 }

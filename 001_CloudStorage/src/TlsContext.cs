@@ -248,8 +248,8 @@ namespace CloudStorage {
 		}
 		/// <summary>The private scalar of an EC key (PKCS#8 wrapping an ECPrivateKey).</summary>
 		public static BigInteger EcScalar(PrivateKeyInfo key) {
-			Asn1Node ecKey = new Asn1Node(new Asn1Node(key.Pkcs8).Xd(2).n(0));
-			return TlsMath.Num(ecKey.Xd(1).n(0));
+			Asn1Node ecKey = new Asn1Node(new Asn1Node(key.Pkcs8).Child(2).ContentFrom(0));
+			return TlsMath.Num(ecKey.Child(1).ContentFrom(0));
 		}
 
 		// ---- RSA key transport ----
@@ -265,8 +265,8 @@ namespace CloudStorage {
 				key = rsa.Parameters();
 			}
 			byte[] encrypted = RsaMath.Encrypt(key, preMasterSecret);
-			if (uX()) message.D(encrypted.Length);
-			message.M(encrypted);
+			if (uX()) message.WriteUInt16(encrypted.Length);
+			message.Write(encrypted);
 		}
 		/// <summary>Decrypts an encrypted pre-master secret with our key (48 random bytes when it does not decrypt).</summary>
 		public byte[] U(byte[] encrypted) {

@@ -52,7 +52,7 @@ namespace CloudStorage {
 
     public TransferBase(object owner, object ints) : base(owner, ints) {
       if (owner is ICertificateHolder) EventOwner = (ICertificateHolder)owner;
-      AsyncHelper.J(InitAsync());
+      AsyncHelper.RunSync(InitAsync());
     }
 
     private async System.Threading.Tasks.Task InitAsync() {
@@ -155,8 +155,8 @@ namespace CloudStorage {
     public void SetLocalFile(string value) {
       LocalFileStore.J(value);
       if (LocalFileStore.uz() != 0) {
-        AsyncHelper.J(SetDownloadStreamAsync(null));
-        AsyncHelper.J(SetUploadStreamAsync(null));
+        AsyncHelper.RunSync(SetDownloadStreamAsync(null));
+        AsyncHelper.RunSync(SetUploadStreamAsync(null));
       }
     }
 
@@ -228,65 +228,65 @@ namespace CloudStorage {
     }
 
     protected internal override async System.Threading.Tasks.Task<string> ExecuteBaseRequestAsync(CommandRequest args) {
-      if (args.H("AccumulatePages")) {
-        if (args.a()) return AccumulatePages ? "True" : "False";
-        AccumulatePages = args.T();
+      if (args.Matches("AccumulatePages")) {
+        if (args.IsQuery()) return AccumulatePages ? "True" : "False";
+        AccumulatePages = args.GetBool();
       }
-      else if (args.H("AllowTransferEventOnly")) {
-        if (args.a()) return AllowTransferEventOnly ? "True" : "False";
-        AllowTransferEventOnly = args.T();
+      else if (args.Matches("AllowTransferEventOnly")) {
+        if (args.IsQuery()) return AllowTransferEventOnly ? "True" : "False";
+        AllowTransferEventOnly = args.GetBool();
       }
-      else if (args.H("DownloadTempFile")) {
-        if (args.a()) return DownloadTempFile.GetText();
-        DownloadTempFile.Set(args.U());
+      else if (args.Matches("DownloadTempFile")) {
+        if (args.IsQuery()) return DownloadTempFile.GetText();
+        DownloadTempFile.Set(args.GetValue());
       }
-      else if (args.H("EncryptionIV")) {
-        if (args.a()) return GetEncryptionIv();
-        SetEncryptionIv(args.U());
+      else if (args.Matches("EncryptionIV")) {
+        if (args.IsQuery()) return GetEncryptionIv();
+        SetEncryptionIv(args.GetValue());
       }
-      else if (args.H("EncryptionKey")) {
-        if (args.a()) return GetEncryptionKey();
-        SetEncryptionKey(args.U());
+      else if (args.Matches("EncryptionKey")) {
+        if (args.IsQuery()) return GetEncryptionKey();
+        SetEncryptionKey(args.GetValue());
       }
-      else if (args.H("EncryptionPasswordKDF")) {
-        if (args.a()) return GetEncryptionKdf().ToString() ?? "";
-        SetEncryptionKdf(args.J());
+      else if (args.Matches("EncryptionPasswordKDF")) {
+        if (args.IsQuery()) return GetEncryptionKdf().ToString() ?? "";
+        SetEncryptionKdf(args.GetInt());
       }
-      else if (args.H("FragmentSize")) {
-        if (args.a()) return GetFragmentSize().ToString() ?? "";
-        SetFragmentSize(args.J());
+      else if (args.Matches("FragmentSize")) {
+        if (args.IsQuery()) return GetFragmentSize().ToString() ?? "";
+        SetFragmentSize(args.GetInt());
       }
-      else if (args.H("Interrupt")) {
-        if (args.a())
+      else if (args.Matches("Interrupt")) {
+        if (args.IsQuery())
           await base.d();
       }
-      else if (args.H("ProgressAbsolute")) {
-        if (args.a()) return ProgressAbsolute ? "True" : "False";
-        ProgressAbsolute = args.T();
+      else if (args.Matches("ProgressAbsolute")) {
+        if (args.IsQuery()) return ProgressAbsolute ? "True" : "False";
+        ProgressAbsolute = args.GetBool();
       }
-      else if (args.H("ProgressStep")) {
-        if (args.a()) return GetProgressStep().ToString() ?? "";
-        SetProgressStep(args.J());
+      else if (args.Matches("ProgressStep")) {
+        if (args.IsQuery()) return GetProgressStep().ToString() ?? "";
+        SetProgressStep(args.GetInt());
       }
-      else if (args.H("RawRequest") || args.H("FullRequest")) {
+      else if (args.Matches("RawRequest") || args.Matches("FullRequest")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawRequestBuffer.GetText();
+        if (args.IsQuery()) return RawRequestBuffer.GetText();
       }
-      else if (args.H("RawResponse") || args.H("FullResponse")) {
+      else if (args.Matches("RawResponse") || args.Matches("FullResponse")) {
         if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to On first.");
-        if (args.a()) return RawResponseBuffer.GetText();
+        if (args.IsQuery()) return RawResponseBuffer.GetText();
       }
-      else if (args.H("TempPath")) {
-        if (args.a()) return TempPathBuffer.GetText();
-        TempPathBuffer.Set(args.U());
+      else if (args.Matches("TempPath")) {
+        if (args.IsQuery()) return TempPathBuffer.GetText();
+        TempPathBuffer.Set(args.GetValue());
       }
-      else if (args.H("TransferredDataLimit")) {
-        if (args.a()) return TransferredDataLimit.ToString() ?? "";
-        TransferredDataLimit = args.K();
+      else if (args.Matches("TransferredDataLimit")) {
+        if (args.IsQuery()) return TransferredDataLimit.ToString() ?? "";
+        TransferredDataLimit = args.GetLong();
       }
-      else if (args.H("UsePlatformHash")) {
-        if (args.a()) return UsePlatformHash ? "True" : "False";
-        SetUsePlatformHash(args.T());
+      else if (args.Matches("UsePlatformHash")) {
+        if (args.IsQuery()) return UsePlatformHash ? "True" : "False";
+        SetUsePlatformHash(args.GetBool());
       }
       else {
         return await base.ExecuteBaseRequestAsync(args);
@@ -368,7 +368,7 @@ namespace CloudStorage {
         UploadStream.g.Seek(position, System.IO.SeekOrigin.Begin);
       }
       catch (System.IO.IOException ex) {
-        throw new ApiException(612, ApiException.b(ex));
+        throw new ApiException(612, ApiException.ErrorMessage(ex));
       }
     }
 
@@ -392,13 +392,13 @@ namespace CloudStorage {
       try {
         if (CachedHash == null || !algorithm.Equals(CachedHashName)) {
           if (CharsetHolder.awi) {
-            CachedHash = Aj.p(algorithm, 2);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 2);
           }
           else if (this.UsePlatformHash) {
-            CachedHash = Aj.p(algorithm, 3);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 3);
           }
           else {
-            CachedHash = Aj.p(algorithm, 1);
+            CachedHash = TransferCrypto.CreateHash(algorithm, 1);
           }
           CachedHashName = algorithm;
         }
@@ -414,7 +414,7 @@ namespace CloudStorage {
       try {
         try {
           if (data != null) {
-            hash = CachedHash.ComputeHash(data.T(), 0, data.r());
+            hash = CachedHash.ComputeHash(data.GetBuffer(), 0, data.GetLength());
           }
           else if (fileName.Length > 0) {
             fileStream = new FileUploadStream(fileName);
@@ -425,7 +425,7 @@ namespace CloudStorage {
             hash = CachedHash.ComputeHash((System.IO.Stream)UploadStream);
             SeekUploadStream(position);
             if (closeStream) {
-              UploadStream.uy();
+              UploadStream.CloseStream();
               UploadStream = null;
             }
           }
@@ -434,7 +434,7 @@ namespace CloudStorage {
             hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
           }
           else {
-            hash = CachedHash.ComputeHash(fallback.T(), 0, fallback.r());
+            hash = CachedHash.ComputeHash(fallback.GetBuffer(), 0, fallback.GetLength());
           }
         }
         catch (System.Exception ex) {
@@ -444,14 +444,14 @@ namespace CloudStorage {
       finally {
         if (fileStream != null) {
           try {
-            fileStream.uy();
+            fileStream.CloseStream();
           }
           catch (System.Exception) {
           }
         }
       }
       if (hexOutput) {
-        output.Set(StringUtil2.VY(StringUtil2.g(hash, false)));
+        output.Set(StringUtil2.GetString(StringUtil2.g(hash, false)));
       }
       else {
         output.Clear();
@@ -468,31 +468,31 @@ namespace CloudStorage {
       try {
         switch (algorithm) {
           case 0:
-            return Aj.T("aes");
+            return TransferCrypto.CreateCipher("aes");
           case 3:
-            return Aj.T("des");
+            return TransferCrypto.CreateCipher("des");
           case 4:
-            return Aj.T("idea");
+            return TransferCrypto.CreateCipher("idea");
           case 5:
-            return Aj.T("rc2");
+            return TransferCrypto.CreateCipher("rc2");
           case 6:
-            return Aj.T("rc4");
+            return TransferCrypto.CreateCipher("rc4");
           case 11:
-            return Aj.T("chacha20");
+            return TransferCrypto.CreateCipher("chacha20");
           case 8:
-            return Aj.T("3des");
+            return TransferCrypto.CreateCipher("3des");
           case 1:
-            return Aj.T("blowfish");
+            return TransferCrypto.CreateCipher("blowfish");
           case 9:
-            return Aj.T("twofish");
+            return TransferCrypto.CreateCipher("twofish");
           case 2:
-            return Aj.T("cast5");
+            return TransferCrypto.CreateCipher("cast5");
           case 7:
-            return Aj.T("xxtea");
+            return TransferCrypto.CreateCipher("xxtea");
           case 10:
-            return Aj.T("Rijndael");
+            return TransferCrypto.CreateCipher("Rijndael");
           case 12:
-            return Aj.T("salsa20");
+            return TransferCrypto.CreateCipher("salsa20");
           default:
             throw new ApiException(601, "Unsupported algorithm");
         }
@@ -523,8 +523,8 @@ namespace CloudStorage {
 
       // Initialize encryption mechanism.
       System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-      Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-      Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+      TransferCrypto.SetMode(cryptor, System.Security.Cryptography.CipherMode.CBC);
+      TransferCrypto.SetPadding(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
 
       closeInput = true;
       closeOutput = true;
@@ -535,22 +535,22 @@ namespace CloudStorage {
           output = new CertFileStream(fileName);
         }
         catch (System.IO.FileNotFoundException ex) {
-          throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(306, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
 
         if (inputStream != null) {
           closeInput = ((ChatSession)this).eo();
           input = inputStream;
         }
-        else if (data != null && data.r() > 0) {
-          input = new BufferInputStream(data.b());
+        else if (data != null && data.GetLength() > 0) {
+          input = new BufferInputStream(data.GetBytes());
         }
         else {
           try {
             input = new FileUploadStream(GetLocalFilePath());
           }
           catch (System.IO.FileNotFoundException ex) {
-            throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+            throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
           }
         }
       }
@@ -559,7 +559,7 @@ namespace CloudStorage {
           input = new FileUploadStream(fileName);
         }
         catch (System.IO.FileNotFoundException ex) {
-          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
 
         if (GetLength(GetLocalFilePath()) > 0) {
@@ -572,7 +572,7 @@ namespace CloudStorage {
             output = new CertFileStream(GetLocalFilePath());
           }
           catch (System.IO.FileNotFoundException ex) {
-            throw new ApiException(306, "An I/O exception has occurred: " + ApiException.b(ex));
+            throw new ApiException(306, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
           }
         }
         else {
@@ -584,8 +584,8 @@ namespace CloudStorage {
       TextBuffer2 iv = new TextBuffer2();
       DeriveKeyAndIv(key, iv);
       try {
-        Aj.M(cryptor, iv.GetText());
-        Aj.H(cryptor, key.GetText());
+        TransferCrypto.SetIV(cryptor, iv.GetText());
+        TransferCrypto.SetKey(cryptor, key.GetText());
       }
       catch (CryptographicException) {
         throw new ApiException(2801, "Error when generating Key and IV.");
@@ -609,34 +609,34 @@ namespace CloudStorage {
       try {
         try {
           do {
-            bytesRead = await input.uy(fileBytes);
+            bytesRead = await input.ReadAsync(fileBytes);
             if (bytesRead > 0) {
               int blockBytes = 0;
               int numOutBytes = 0;
-              transformedBuffer.l();
+              transformedBuffer.Reset();
 
-              int blockSizeBytes = Aj.H(cryptor) / 8;
+              int blockSizeBytes = TransferCrypto.GetBlockSize(cryptor) / 8;
               chunkMode = encrypt ? 2 : 3;
-              pendingBuffer.J(fileBytes, bytesRead);
+              pendingBuffer.Append(fileBytes, bytesRead);
               if (streamCipher) {
-                blockBytes = pendingBuffer.r();
+                blockBytes = pendingBuffer.GetLength();
               }
               else {
-                blockBytes = (pendingBuffer.r() / blockSizeBytes - 1) * blockSizeBytes;
+                blockBytes = (pendingBuffer.GetLength() / blockSizeBytes - 1) * blockSizeBytes;
               }
 
               if (blockBytes > 0) {
                 try {
                   byte[] outBytes = new byte[blockBytes];
-                  numOutBytes = transform.TransformBlock(pendingBuffer.b(), 0, blockBytes, outBytes, 0);
-                  transformedBuffer.J(outBytes, numOutBytes);
+                  numOutBytes = transform.TransformBlock(pendingBuffer.GetBytes(), 0, blockBytes, outBytes, 0);
+                  transformedBuffer.Append(outBytes, numOutBytes);
                 }
                 catch (System.Exception ex) {
-                  throw new ApiException(ApiException.b(ex));
+                  throw new ApiException(ApiException.ErrorMessage(ex));
                 }
-                pendingBuffer.n(blockBytes);
+                pendingBuffer.RemoveStart(blockBytes);
               }
-              output.dj(transformedBuffer.b());
+              output.Write(transformedBuffer.GetBytes());
             }
           } while (bytesRead > 0);
 
@@ -646,30 +646,30 @@ namespace CloudStorage {
           }
           byte[] finalBytes;
           try {
-            finalBytes = transform.TransformFinalBlock(pendingBuffer.b(), 0, pendingBuffer.r());
+            finalBytes = transform.TransformFinalBlock(pendingBuffer.GetBytes(), 0, pendingBuffer.GetLength());
           }
           catch (System.Exception ex) {
-            int code = ApiException.n(ex);
-            throw new ApiException(code, ApiException.b(ex));
+            int code = ApiException.ErrorCode(ex);
+            throw new ApiException(code, ApiException.ErrorMessage(ex));
           }
-          output.dj(finalBytes);
+          output.Write(finalBytes);
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.b(ex));
+          throw new ApiException(305, "An I/O exception has occurred: " + ApiException.ErrorMessage(ex));
         }
       }
       finally {
         try {
           // Close the streams.
           if (closeInput && input != null) {
-            input.uy();
+            input.CloseStream();
             input = null;
           }
           if (closeOutput && output != null) {
             if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
-              data.I(((ByteBuffer3)(object)output).r());
+              data.Load(((ByteBuffer3)(object)output).ToArray());
             }
-            output.uy();
+            output.CloseStream();
             output = null;
           }
         }
@@ -682,7 +682,7 @@ namespace CloudStorage {
     private void FinishDecryption(IAuthMethod stream) {
       if (stream != null && (object)stream is CryptoWrapperStream && !((ChatSession)this).eo()) {
         try {
-          stream.uP();
+          stream.Flush();
         }
         catch (System.Exception ex) {
           throw new ApiException(ex, 2801, "Error during decryption.");
@@ -699,8 +699,8 @@ namespace CloudStorage {
       }
       try {
         System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-        Aj.f(cryptor, System.Security.Cryptography.CipherMode.CBC);
-        Aj.R(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
+        TransferCrypto.SetMode(cryptor, System.Security.Cryptography.CipherMode.CBC);
+        TransferCrypto.SetPadding(cryptor, System.Security.Cryptography.PaddingMode.PKCS7);
         return cryptor.CreateDecryptor(TextFormat.RawBytes(key.GetText()), TextFormat.RawBytes(iv.GetText()));
       }
       catch (System.Exception ex) {
@@ -719,8 +719,8 @@ namespace CloudStorage {
         }
         try {
           System.Security.Cryptography.SymmetricAlgorithm cryptor = CreateSymmetricAlgorithm(EncryptionAlgorithm);
-          int keyLength = Aj.v(cryptor) / 8;
-          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, Aj.H(cryptor));
+          int keyLength = TransferCrypto.GetKeySize(cryptor) / 8;
+          int ivLength = GetKeySizeBytes(EncryptionAlgorithm, TransferCrypto.GetBlockSize(cryptor));
           byte[] keyBytes = new byte[keyLength];
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
@@ -729,8 +729,8 @@ namespace CloudStorage {
             derivation.J(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
-            byte[] salt = Aj.T("sha256", EncryptionPasswordBuffer.GetText());
-            byte[] derived = Aj.Y(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
+            byte[] salt = TransferCrypto.ComputeHash("sha256", EncryptionPasswordBuffer.GetText());
+            byte[] derived = TransferCrypto.DeriveKey(1000, "HMACSHA256", EncryptionPasswordBuffer.GetText(), salt, keyLength + ivLength);
             Array.Copy(derived, 0, keyBytes, 0, keyBytes.Length);
             Array.Copy(derived, keyBytes.Length, ivBytes, 0, ivBytes.Length);
           }
@@ -763,7 +763,7 @@ namespace CloudStorage {
           new FileInfo(this.GetLocalFilePath()).x();
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(611, ApiException.b(ex));
+          throw new ApiException(611, ApiException.ErrorMessage(ex));
         }
       }
     }
@@ -797,7 +797,7 @@ namespace CloudStorage {
       else if (LocalFileStore.uz() != 0) {
         return new FileInfo(this.GetLocalFilePath()).b();
       }
-      else if (data.r() != 0) return data.r();
+      else if (data.GetLength() != 0) return data.GetLength();
       else return 0L;
     }
 
@@ -933,23 +933,23 @@ namespace CloudStorage {
     private async System.Threading.Tasks.Task ReadChunkAsync(IAuthMethod source, ByteBuffer2 data, bool fromFile, long totalLength, ByteBuffer2 chunk) {
       int chunkLength = (int)(totalLength - StartByte > FragmentBufferSize ? FragmentBufferSize : totalLength - StartByte);
       if (UploadStream != null | fromFile) {
-        chunk.M(chunkLength);
+        chunk.SetZeroed(chunkLength);
         int remaining = chunkLength;
         while (remaining > 0) {
           try {
             int before = remaining;
-            int read = await source.M(chunk.T(), chunkLength - remaining, remaining);
+            int read = await source.ReadBytesAsync(chunk.GetBuffer(), chunkLength - remaining, remaining);
             remaining = before - read;
           }
           catch (System.IO.IOException ex) {
-            chunk.l();
-            if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.b(ex));
-            throw new ApiException(612, "Error when reading stream: " + ApiException.b(ex));
+            chunk.Reset();
+            if (fromFile) throw new ApiException(611, "Error when reading file: " + ApiException.ErrorMessage(ex));
+            throw new ApiException(612, "Error when reading stream: " + ApiException.ErrorMessage(ex));
           }
         }
       }
       else {
-        chunk.p(data.Y((int)StartByte), chunkLength);
+        chunk.SetBytes(data.CopyFrom((int)StartByte), chunkLength);
       }
     }
 
@@ -974,12 +974,12 @@ namespace CloudStorage {
         string path = GetLength(fileName) > 0 ? fileName : GetLocalFilePath();
         try {
           fileStream = new FileUploadStream(path);
-          if (StartByte > 0L) fileStream.uG(StartByte);
+          if (StartByte > 0L) fileStream.SeekFromStart(StartByte);
         }
         catch (System.Exception) {
           if (fileStream != null) {
             try {
-              fileStream.uy();
+              fileStream.CloseStream();
             }
             catch (System.IO.IOException) {
             }
@@ -990,7 +990,7 @@ namespace CloudStorage {
       }
       else if (UploadStream != null && StartByte > 0L) {
         try {
-          UploadStream.uG(StartByte);
+          UploadStream.SeekFromStart(StartByte);
         }
         catch (System.Exception) {
           throw new ApiException(612, "Could not seek upload stream to StartByte.");
@@ -1018,7 +1018,7 @@ namespace CloudStorage {
           catch (ApiException) {
             if (ownsFile) {
               try {
-                fileStream.uy();
+                fileStream.CloseStream();
               }
               catch (System.IO.IOException) {
               }
@@ -1035,18 +1035,18 @@ namespace CloudStorage {
       FragmentIndex = FragmentCount = 0;
       if (UploadStream != null && ((ChatSession)this).eo()) {
         try {
-          UploadStream.uy();
+          UploadStream.CloseStream();
         }
         catch (System.Exception ex) {
-          throw new ApiException(612, "Error when closing stream: " + ApiException.b(ex));
+          throw new ApiException(612, "Error when closing stream: " + ApiException.ErrorMessage(ex));
         }
       }
       if (ownsFile) {
         try {
-          fileStream.uy();
+          fileStream.CloseStream();
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(611, "Error when closing file: " + ApiException.b(ex));
+          throw new ApiException(611, "Error when closing file: " + ApiException.ErrorMessage(ex));
         }
       }
     }
@@ -1209,7 +1209,7 @@ namespace CloudStorage {
 
     protected internal void ReadBodyText(TextBuffer2 output) {
       byte[] body = tb();
-      if (ByteBuffer3.C(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
       else output.Set(awn.Y(body));
     }
 
@@ -1217,7 +1217,7 @@ namespace CloudStorage {
     }
 
     protected internal void ReadBodyBytes(ByteBuffer2 data) {
-      data.I(tb());
+      data.Load(tb());
     }
 
     protected internal async System.Threading.Tasks.Task SendWithRetryAsync(int action, bool readBody) {
@@ -1243,7 +1243,7 @@ namespace CloudStorage {
       TextBuffer2 body = new TextBuffer2();
       if (error != null) {
         ReadBodyText(body);
-        if (body.Length() > 0 && error.U() != 301 && error.U() != 201) {
+        if (body.Length() > 0 && error.GetCode() != 301 && error.GetCode() != 201) {
           await ReportErrorAsync(body);
         }
         else {
@@ -1262,12 +1262,12 @@ namespace CloudStorage {
 
     private void WriteRawRequest(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.M()));
+      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.ToArray()));
     }
 
     private void WriteRawResponse(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.VY(tb()));
+      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(tb()));
     }
 
     protected internal string GetHeaderValue(string name) {
@@ -1306,15 +1306,15 @@ namespace CloudStorage {
 
     protected internal void AddRequestHeaderInt(string name, int value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.M(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(RequestHeaders, header, true);
     }
 
     protected internal void AddRequestHeaderLong(string name, long value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.a(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(RequestHeaders, header, true);
     }
 
@@ -1324,15 +1324,15 @@ namespace CloudStorage {
 
     protected internal void AddHeaderInt(string name, int value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.M(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(AdditionalHeaders, header, false);
     }
 
     protected internal void AddHeaderLong(string name, long value) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.a(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(AdditionalHeaders, header, false);
     }
 
@@ -1342,15 +1342,15 @@ namespace CloudStorage {
 
     protected internal void SetHeaderIn(ObjectList2 headers, string name, string value, bool allowDuplicates) {
       QueryParam header = new QueryParam();
-      header.v(name);
-      header.e(value);
+      header.SetName(name);
+      header.SetValue(value);
       AddHeaderEntry(headers, header, allowDuplicates);
     }
 
     private void AddHeaderEntry(ObjectList2 headers, QueryParam header, bool allowDuplicates) {
-      if (GetLength(header.x()) == 0) return;
-      int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.x());
-      if (index >= 0) ((QueryParam)headers[index]).e(header.I());
+      if (GetLength(header.GetName()) == 0) return;
+      int index = allowDuplicates ? -1 : FindHeaderIndex(headers, header.GetName());
+      if (index >= 0) ((QueryParam)headers[index]).SetValue(header.GetValue());
       else headers.Add(header);
     }
 
@@ -1373,7 +1373,7 @@ namespace CloudStorage {
     protected internal int FindHeaderIndex(ObjectList2 headers, string name) {
       for (int i = 0; i < headers.Count; i++) {
         QueryParam header = (QueryParam)headers[i];
-        if (p(name, header.x()) == 0) {
+        if (CompareNamesExact(name, header.GetName()) == 0) {
           return i;
         }
       }
@@ -1395,12 +1395,12 @@ namespace CloudStorage {
 
     protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {
       output.Clear();
-      if (values.U() == 0) return;
-      for (int i = 0; i < values.U(); i++) {
+      if (values.Count() == 0) return;
+      for (int i = 0; i < values.Count(); i++) {
         if (i > 0) {
           output.Append(delimiter);
         }
-        output.Append(values.U(i));
+        output.Append(values.Get(i));
       }
     }
 
@@ -1412,7 +1412,7 @@ namespace CloudStorage {
       if (GetLength(value) == 0) return;
       HeaderParser2 parser = new HeaderParser2(value, delimiter, false);
       parser.M(!keepEmpty);
-      values.Y();
+      values.Clear();
       TextBuffer2 part = new TextBuffer2();
       while (parser.o()) {
         part.Set(parser.e());
@@ -1422,7 +1422,7 @@ namespace CloudStorage {
             continue;
           }
         }
-        if (allowDuplicates || values.v(part.GetText()) < 0) values.b(part.GetText());
+        if (allowDuplicates || values.IndexOf(part.GetText()) < 0) values.Add(part.GetText());
       }
     }
 

@@ -4,13 +4,13 @@ namespace CloudStorage {
 	/// response by path through ContentWriter.
 	/// </summary>
 	internal abstract class TreeNodeBase : GlacierRequestBase {
-		protected internal mbb HeaderWriter;
-		protected internal mbb ContentWriter;
+		protected internal JsonComponent HeaderWriter;
+		protected internal JsonComponent ContentWriter;
 		private TextBuffer buffer = new TextBuffer();
 
 		public TreeNodeBase(object owner, object context) : base(owner, context) {
-			HeaderWriter = new mbb(owner, context);
-			ContentWriter = new mbb(owner, context);
+			HeaderWriter = new JsonComponent(owner, context);
+			ContentWriter = new JsonComponent(owner, context);
 			this.InitializeWriters();
 		}
 
@@ -21,35 +21,35 @@ namespace CloudStorage {
 		}
 
 		public ObjectList ChildNodes() {
-			return ContentWriter.M();
+			return ContentWriter.GetChildren();
 		}
 
 		public int ChildCount() {
-			return ContentWriter.H();
+			return ContentWriter.GetChildCount();
 		}
 
 		public string ElementName() {
-			return ContentWriter.C();
+			return ContentWriter.GetName();
 		}
 
 		public string ParentNode() {
-			return ContentWriter.a();
+			return ContentWriter.GetParentName();
 		}
 
 		public string NodePath() {
-			return ContentWriter.p();
+			return ContentWriter.GetPath();
 		}
 
 		public void SetPath(string path) {
-			ContentWriter.M(path);
+			ContentWriter.SelectPath(path);
 		}
 
 		public string SubTree() {
-			return ContentWriter.T();
+			return ContentWriter.GetRaw();
 		}
 
 		public string NodeText() {
-			return ContentWriter.n();
+			return ContentWriter.GetText();
 		}
 
 		public override void ResetRequest() {
@@ -58,32 +58,32 @@ namespace CloudStorage {
 		}
 
 		protected internal override string GetOrSetProperty(ConfigLine setting) {
-			if (setting.l("XChildCount")) {
-				if (setting.p()) return this.ChildCount().ToString() ?? "";
-			} else if (setting.l("XChildName")) {
-				if (setting.p()) {
-					int index = setting.v();
+			if (setting.Is("XChildCount")) {
+				if (setting.IsGet()) return this.ChildCount().ToString() ?? "";
+			} else if (setting.Is("XChildName")) {
+				if (setting.IsGet()) {
+					int index = setting.getIndex();
 					// An out-of-range index returns an empty string instead of throwing.
-					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).p();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).GetName();
 				}
-			} else if (setting.l("XChildXText")) {
-				if (setting.p()) {
-					int index = setting.v();
-					if (index >= 0 && index < this.ChildCount()) return ((mqZ) ChildNodes()[index]).Z();
+			} else if (setting.Is("XChildXText")) {
+				if (setting.IsGet()) {
+					int index = setting.getIndex();
+					if (index >= 0 && index < this.ChildCount()) return ((JsonTreeNode) ChildNodes()[index]).GetText();
 				}
-			} else if (setting.l("XElement")) {
-				if (setting.p()) return ElementName();
-			} else if (setting.l("XParent")) {
-				if (setting.p()) return this.ParentNode();
-			} else if (setting.l("XPath")) {
+			} else if (setting.Is("XElement")) {
+				if (setting.IsGet()) return ElementName();
+			} else if (setting.Is("XParent")) {
+				if (setting.IsGet()) return this.ParentNode();
+			} else if (setting.Is("XPath")) {
 				// XPath is the only readable entry here that can also be set; a set moves the
 				// cursor for later reads.
-				if (setting.p()) return NodePath();
-				this.SetPath(setting.e());
-			} else if (setting.l("XSubTree")) {
-				if (setting.p()) return SubTree();
-			} else if (setting.l("XText")) {
-				if (setting.p()) return NodeText();
+				if (setting.IsGet()) return NodePath();
+				this.SetPath(setting.GetValue());
+			} else if (setting.Is("XSubTree")) {
+				if (setting.IsGet()) return SubTree();
+			} else if (setting.Is("XText")) {
+				if (setting.IsGet()) return NodeText();
 			} else {
 				return base.GetOrSetProperty(setting);
 			}
@@ -103,42 +103,42 @@ namespace CloudStorage {
 		{
 			this.ResetContentWriter();
 			if (content.Length() == 0) return;
-			ContentWriter.I(content.GetText());
-			ContentWriter.jI();
-			ContentWriter.M("/json");
+			ContentWriter.AppendInput(content.GetText());
+			ContentWriter.Parse();
+			ContentWriter.SelectPath("/json");
 		}
 
 
 		internal void ResetHeaderWriter() {
-			HeaderWriter.jj();
-			HeaderWriter.x(true);
-			HeaderWriter.H(3);
+			HeaderWriter.Reset();
+			HeaderWriter.SetBuildTree(true);
+			HeaderWriter.SetValueMode(3);
 		}
 
 		internal void WriteArray(string name, StringList values, int valueType) 
 		{
 			if ((name != null) && GetLength(name) > 0) {
-				HeaderWriter.K(name);
+				HeaderWriter.SetNextName(name);
 			}
-			HeaderWriter.jM();
-			for (int i = 0; i < values.x(); i++) {
-				HeaderWriter.b(values.H(i), valueType);
+			HeaderWriter.BeginArray();
+			for (int i = 0; i < values.GetCount(); i++) {
+				HeaderWriter.WriteValue(values.Get(i), valueType);
 			}
-			HeaderWriter.jV();
+			HeaderWriter.EndArray();
 		}
 
 		internal void WriteArrayIfAny(string name, StringList values, int valueType) 
 		{
 			// Returns when the list is empty or when the name is empty or null. A null list with a
 			// non-empty name still reaches values.x().
-			if (!((name != null) && GetLength(name) > 0 && values != null) || values.x() == 0) return;
+			if (!((name != null) && GetLength(name) > 0 && values != null) || values.GetCount() == 0) return;
 			this.WriteArray(name, values, valueType);
 		}
 
 
 		internal void WriteRaw(string name, string value) 
 		{
-			HeaderWriter.U(name, value, 2);
+			HeaderWriter.WriteProperty(name, value, 2);
 		}
 
 		internal void WriteStringField(string name, string value, int valueType) 
@@ -146,33 +146,33 @@ namespace CloudStorage {
 			// Skips the field when the name or value is null or empty, so empty strings never
 			// reach the body.
 			if (!((name != null) && GetLength(name) > 0 && (value != null)) || !(GetLength(value) > 0)) return;
-			HeaderWriter.U(name, value, valueType);
+			HeaderWriter.WriteProperty(name, value, valueType);
 		}
 
 		internal void WriteBool(string name, bool value) 
 		{
-			HeaderWriter.U(name, value ? "true" : "false", 4);
+			HeaderWriter.WriteProperty(name, value ? "true" : "false", 4);
 		}
 
 		internal void WriteInt(string name, int value) 
 		{
-			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+			HeaderWriter.WriteProperty(name, (value.ToString() ?? ""), 3);
 		}
 
 		internal void WriteLong(string name, long value) 
 		{
-			HeaderWriter.U(name, (value.ToString() ?? ""), 3);
+			HeaderWriter.WriteProperty(name, (value.ToString() ?? ""), 3);
 		}
 
 		internal void WriteNull(string name) 
 		{
-			HeaderWriter.U(name, "", 5);
+			HeaderWriter.WriteProperty(name, "", 5);
 		}
 
 		internal void ResetContentWriter() {
-			ContentWriter.jj();
-			ContentWriter.x(true);
-			ContentWriter.H(3);
+			ContentWriter.Reset();
+			ContentWriter.SetBuildTree(true);
+			ContentWriter.SetValueMode(3);
 		}
 
 		/// <summary>
@@ -180,15 +180,15 @@ namespace CloudStorage {
 		/// reading the children leaves it as it was even if a read throws.
 		/// </summary>
 		internal void WriteChildValues(StringList values) {
-			values.I();
-			bool savedState = ContentWriter.jx();
+			values.Clear();
+			bool savedState = ContentWriter.GetBuildTree();
 			try {
 				ObjectList nodes = ChildNodes();
 				for (int count = this.ChildCount(), i = 0; i < count; i++) {
-					values.q(((mqZ) nodes[i]).Z());
+					values.Add(((JsonTreeNode) nodes[i]).GetText());
 				}
 			} finally {
-				ContentWriter.C(savedState);
+				ContentWriter.SetBuildTree(savedState);
 			}
 		}
 
@@ -228,7 +228,7 @@ namespace CloudStorage {
 		}
 
 		internal bool HasPath(string path) {
-			return ContentWriter.p(path);
+			return ContentWriter.HasPath(path);
 		}
 		internal bool TryGetValue(string path, TextBuffer value) {
 			return TryReadValue(path, false, value);
@@ -239,17 +239,17 @@ namespace CloudStorage {
 		/// not, so the cursor may be left moved.
 		/// </summary>
 		internal bool TryReadValue(string path, bool skipNull, TextBuffer value) {
-			string savedPath = ContentWriter.p();
+			string savedPath = ContentWriter.GetPath();
 			if (!PathExists(path) || skipNull && IsNull()) return false;
 			else {
-				value.Set(ContentWriter.n());
-				ContentWriter.M(savedPath);
+				value.Set(ContentWriter.GetText());
+				ContentWriter.SelectPath(savedPath);
 				return true;
 			}
 		}
 
 		internal bool PathExists(string path) {
-			return ContentWriter.T(path);
+			return ContentWriter.TrySelectPath(path);
 		}
 
 		internal bool PathExistsWithSuffix(string path, string suffix) {

@@ -2,18 +2,18 @@ using System;
 using System.Threading.Tasks;
 
 namespace CloudStorage {
-internal sealed class WasabiImpl : uv<uS, uN, uq> {
+internal sealed class WasabiImpl : S3CompatibleClientBase<WasabiBucketEntry, WasabiObjectEntry, WasabiPartEntry> {
   // constructor
   public WasabiImpl(object owner, object context) : base(owner, context, 3) {
     firstList = new ObjectList2();
     this.secondList = new ObjectList2();
     thirdList = new ObjectList2();
-    bucketCompliance = new yy();
-    objectCompliance = new yv();
+    bucketCompliance = new BucketComplianceSettings();
+    objectCompliance = new ObjectComplianceSettings();
     events = null;
-    // Events are raised only when the owner is a vg; otherwise the event overrides do nothing.
-    if (owner is vg)
-      events = (vg)owner;
+    // Events are raised only when the owner is an IWasabiEventSink; otherwise the event overrides do nothing.
+    if (owner is IWasabiEventSink)
+      events = (IWasabiEventSink)owner;
 
     Reset();
   }
@@ -21,20 +21,20 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   // default state
   private void Reset() {
     j = true;
-    bucketCompliance.U();
-    objectCompliance.C();
+    bucketCompliance.Clear();
+    objectCompliance.Clear();
   }
 
-  protected internal override uS Gf() {
-    return new uS();
+  protected internal override WasabiBucketEntry Gf() {
+    return new WasabiBucketEntry();
   }
 
-  protected internal override uN Gm() {
-    return new uN();
+  protected internal override WasabiObjectEntry Gm() {
+    return new WasabiObjectEntry();
   }
 
-  protected internal override uq GQ() {
-    return new uq();
+  protected internal override WasabiPartEntry GQ() {
+    return new WasabiPartEntry();
   }
 
   protected internal override ObjectList2 GX() {
@@ -50,20 +50,20 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   }
 
   // configuration options
-  public yy GetBucketCompliance() {
+  public BucketComplianceSettings GetBucketCompliance() {
     return bucketCompliance;
   }
 
-  public void SetBucketCompliance(yy value) {
+  public void SetBucketCompliance(BucketComplianceSettings value) {
     bucketCompliance = value;
   }
 
   // configuration options
-  public yv GetObjectCompliance() {
+  public ObjectComplianceSettings GetObjectCompliance() {
     return objectCompliance;
   }
 
-  public void SetObjectCompliance(yv value) {
+  public void SetObjectCompliance(ObjectComplianceSettings value) {
     objectCompliance = value;
   }
 
@@ -79,20 +79,20 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
     // OverwriteOnRename with no value reads back the current flag as "True" or "False"; with a
     // value it sets the flag and returns an empty string.
-    if (request.H("OverwriteOnRename")) {
-      if (request.a())
+    if (request.Matches("OverwriteOnRename")) {
+      if (request.IsQuery())
         return j.ToString();
 
-      j = request.T();
+      j = request.GetBool();
       return "";
     }
 
     // These options are taken by the base client but rejected here, so setting or reading one
     // throws error 202 instead of reaching the base handler.
-    if (request.H("EnableTransferAcceleration") || request.H("UseTransferAcceleration") ||
-        request.H("StorageClass") || request.H("ProductToken") || request.H("UserToken") ||
-        request.H("UseServerSideEncryption")) {
-      throw new ApiException(202, "Unknown config property name \"" + request.n() + "\".");
+    if (request.Matches("EnableTransferAcceleration") || request.Matches("UseTransferAcceleration") ||
+        request.Matches("StorageClass") || request.Matches("ProductToken") || request.Matches("UserToken") ||
+        request.Matches("UseServerSideEncryption")) {
+      throw new ApiException(202, "Unknown config property name \"" + request.GetName() + "\".");
     }
 
     return await base.ExecuteBaseRequestAsync(request);
@@ -124,41 +124,41 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
     // parse xml and set state variable
     if (await b("/BucketComplianceConfiguration")) {
       // this is a bucket data object (bucket compliance)
-      bucketCompliance.U();
+      bucketCompliance.Clear();
 
       if (await T("/BucketComplianceConfiguration/Status"))
-        bucketCompliance.a(I());
+        bucketCompliance.SetStatus(I());
 
       if (await T("/BucketComplianceConfiguration/LockTime"))
-        bucketCompliance.r(I());
+        bucketCompliance.SetLockTime(I());
 
       if (await T("/BucketComplianceConfiguration/IsLocked"))
-        bucketCompliance.b(I());
+        bucketCompliance.SetIsLocked(I());
 
       if (await T("/BucketComplianceConfiguration/RetentionDays"))
-        bucketCompliance.l(g());
+        bucketCompliance.SetRetentionDays(g());
 
       if (await T("/BucketComplianceConfiguration/ConditionalHold"))
-        bucketCompliance.W(I());
+        bucketCompliance.SetConditionalHold(I());
 
       if (await T("/BucketComplianceConfiguration/DeleteAfterRetention"))
-        bucketCompliance.U(I());
+        bucketCompliance.SetDeleteAfterRetention(I());
     }
     else if (await b("/ObjectComplianceConfiguration")) {
       // this is an object data object (object compliance)
-      objectCompliance.C();
+      objectCompliance.Clear();
 
       if (await T("/ObjectComplianceConfiguration/RetentionTime"))
-        objectCompliance.C(I());
+        objectCompliance.SetRetentionTime(I());
 
       if (await T("/ObjectComplianceConfiguration/ConditionalHold"))
-        objectCompliance.p(I());
+        objectCompliance.SetConditionalHold(I());
 
       if (await T("/ObjectComplianceConfiguration/LegalHold"))
-        objectCompliance.U(I());
+        objectCompliance.SetLegalHold(I());
 
       if (await T("/ObjectComplianceConfiguration/SHA256"))
-        objectCompliance.b(I());
+        objectCompliance.SetSha256(I());
     }
   }
 
@@ -186,47 +186,47 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
 
     TextBuffer2 url = new TextBuffer2();
 
-    TT xml = new TT();
+    SimpleXmlWriter xml = new SimpleXmlWriter();
 
     e(htl.GetText(), path, url); // build api url
     AddHeader("compliance", "");
 
     // generate xml from state
-    xml.K(false);
+    xml.Start(false);
 
     // A zero result from W selects bucket compliance; any other value writes object compliance.
     if (GetLength(path) == 0) {
       // this is a bucket data object (bucket compliance)
-      xml.r("BucketComplianceConfiguration");
-      xml.b("Status", this.bucketCompliance.b());
+      xml.Open("BucketComplianceConfiguration");
+      xml.TextElement("Status", this.bucketCompliance.GetStatus());
 
       // When the status written is disabled, the lock, retention and hold fields are left out of
       // the document.
-      if (!xml.eJ("disabled")) {
-        xml.b("LockTime", this.bucketCompliance.T());
+      if (!xml.LastValueIs("disabled")) {
+        xml.TextElement("LockTime", this.bucketCompliance.GetLockTime());
 
         // A negative retention value means unset, so RetentionDays is omitted rather than sent as
         // a negative number.
-        if (this.bucketCompliance.r() > -1)
-          xml.T("RetentionDays", this.bucketCompliance.r());
+        if (this.bucketCompliance.GetRetentionDays() > -1)
+          xml.NumberElement("RetentionDays", this.bucketCompliance.GetRetentionDays());
 
-        xml.b("ConditionalHold", this.bucketCompliance.v());
-        xml.b("DeleteAfterRetention", this.bucketCompliance.I());
+        xml.TextElement("ConditionalHold", this.bucketCompliance.GetConditionalHold());
+        xml.TextElement("DeleteAfterRetention", this.bucketCompliance.GetDeleteAfterRetention());
       }
 
-      xml.D("BucketComplianceConfiguration");
+      xml.Close("BucketComplianceConfiguration");
     }
     else {
       // this is an object data object (object compliance)
-      xml.r("ObjectComplianceConfiguration");
+      xml.Open("ObjectComplianceConfiguration");
       // The SHA256 value read back from the service is never written here.
-      xml.b("RetentionTime", this.objectCompliance.e());
-      xml.b("ConditionalHold", objectCompliance.b());
-      xml.b("LegalHold", objectCompliance.o());
-      xml.D("ObjectComplianceConfiguration");
+      xml.TextElement("RetentionTime", this.objectCompliance.GetRetentionTime());
+      xml.TextElement("ConditionalHold", objectCompliance.GetConditionalHold());
+      xml.TextElement("LegalHold", objectCompliance.GetLegalHold());
+      xml.Close("ObjectComplianceConfiguration");
     }
 
-    await SendCommandAsync(url.GetText(), 5, xml.K()); // request
+    await SendCommandAsync(url.GetText(), 5, xml.GetText()); // request
   }
 
   private async Task RenameAsync(string path, string destination, bool prefix) {
@@ -269,11 +269,11 @@ internal sealed class WasabiImpl : uv<uS, uN, uq> {
   private ObjectList2 firstList, secondList, thirdList;
 
   // subscriptions
-  private vg events;
+  private IWasabiEventSink events;
 
   // customizable state
-  private yy bucketCompliance;
-  private yv objectCompliance;
+  private BucketComplianceSettings bucketCompliance;
+  private ObjectComplianceSettings objectCompliance;
 }
 
 }  // namespace

@@ -5,14 +5,14 @@ using System.Text;
 using System.Threading.Tasks;
 
 // The types that WasabiStorage.API.Net.cs names and no file declares, written from
-// their uses there: uv<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
-// requests, the XML answer selected by path), its bucket/object/part entry records uS, uN, uq, the
-// owner's event sink vg, the compliance settings yy (bucket) and yv (object), and the XML writer TT.
+// their uses there: S3CompatibleClientBase<,,> the S3-style client base (bucket and object URLs, AWS Signature V4 signed
+// requests, the XML answer selected by path), its bucket/object/part entry records WasabiBucketEntry, WasabiObjectEntry, WasabiPartEntry, the
+// owner's event sink IWasabiEventSink, the compliance settings BucketComplianceSettings (bucket) and ObjectComplianceSettings (object), and the XML writer SimpleXmlWriter.
 namespace CloudStorage {
 	/// <summary>The base of an S3-compatible client: bucket (htl) and object URLs on the provider's endpoint,
 	/// requests signed with AWS Signature V4 from its credentials, the XML answers read by path (b, T, I, g),
 	/// and the bucket, object and part lists whose entries the client creates (Gf, Gm, GQ).</summary>
-	internal abstract class uv<TBucket, TObject, TPart> : XmlResponseBase {
+	internal abstract class S3CompatibleClientBase<TBucket, TObject, TPart> : XmlResponseBase {
 		/// <summary>The bucket the object calls work on.</summary>
 		protected internal readonly TextBuffer2 htl = new TextBuffer2();
 		/// <summary>A rename may replace an object that is there (OverwriteOnRename).</summary>
@@ -21,7 +21,7 @@ namespace CloudStorage {
 		private readonly RequestSigner signer;
 		private string accessKey = "", secretKey = "", region = "us-east-1", url = "";
 
-		protected uv(object owner, object context, int provider) : base(owner, context) {
+		protected S3CompatibleClientBase(object owner, object context, int provider) : base(owner, context) {
 			this.provider = provider;
 			signer = new RequestSigner(this);
 		}
@@ -40,11 +40,11 @@ namespace CloudStorage {
 		/// <summary>The settings of the S3 client: Bucket, AccessKey, SecretKey, Region and URL (the endpoint);
 		/// the rest go to the transfer settings.</summary>
 		protected internal override async Task<string> ExecuteBaseRequestAsync(CommandRequest request) {
-			if (request.H("Bucket")) { if (request.a()) return htl.GetText(); htl.Set(request.U()); return ""; }
-			if (request.H("AccessKey")) { if (request.a()) return accessKey; accessKey = request.U() ?? ""; return ""; }
-			if (request.H("SecretKey")) { if (request.a()) return ""; secretKey = request.U() ?? ""; return ""; }
-			if (request.H("Region")) { if (request.a()) return region; region = request.U() ?? ""; return ""; }
-			if (request.H("URL")) { if (request.a()) return ServiceUrl(); url = (request.U() ?? "").TrimEnd('/'); return ""; }
+			if (request.Matches("Bucket")) { if (request.IsQuery()) return htl.GetText(); htl.Set(request.GetValue()); return ""; }
+			if (request.Matches("AccessKey")) { if (request.IsQuery()) return accessKey; accessKey = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("SecretKey")) { if (request.IsQuery()) return ""; secretKey = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("Region")) { if (request.IsQuery()) return region; region = request.GetValue() ?? ""; return ""; }
+			if (request.Matches("URL")) { if (request.IsQuery()) return ServiceUrl(); url = (request.GetValue() ?? "").TrimEnd('/'); return ""; }
 			return await base.ExecuteBaseRequestAsync(request);
 		}
 
@@ -95,7 +95,7 @@ namespace CloudStorage {
 
 		/// <summary>Sends the object content (A, else the local file) to a URL with a method.</summary>
 		protected internal Task C(string address, int method, ByteBuffer2 data) {
-			byte[] content = data.r() > 0 || GetLocalFile().Length == 0 ? data.b() : System.IO.File.ReadAllBytes(GetLocalFile());
+			byte[] content = data.GetLength() > 0 || GetLocalFile().Length == 0 ? data.GetBytes() : System.IO.File.ReadAllBytes(GetLocalFile());
 			return SendChunkAsync(address, method, content, -1, true);
 		}
 
@@ -109,14 +109,14 @@ namespace CloudStorage {
 			StringBuilder address = new StringBuilder(command);
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
-				query.Add(new NameValuePair(param.x(), param.I()));
-				address.Append(index == 0 && command.IndexOf('?') < 0 ? '?' : '&').Append(Uri.EscapeDataString(param.x()));
-				if (param.I().Length > 0) address.Append('=').Append(Uri.EscapeDataString(param.I()));
+				query.Add(new NameValuePair(param.GetName(), param.GetValue()));
+				address.Append(index == 0 && command.IndexOf('?') < 0 ? '?' : '&').Append(Uri.EscapeDataString(param.GetName()));
+				if (param.GetValue().Length > 0) address.Append('=').Append(Uri.EscapeDataString(param.GetValue()));
 			}
 			AdditionalHeaders.Clear();
 			for (int index = 0; index < RequestHeaders.Count; index++) {
 				QueryParam header = (QueryParam)RequestHeaders[index];
-				headers.Add(new NameValuePair(header.x(), header.I()));
+				headers.Add(new NameValuePair(header.GetName(), header.GetValue()));
 			}
 			TextBuffer2 methodName = new TextBuffer2();
 			WriteHttpMethod(expectedCode, methodName);
@@ -150,91 +150,91 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A bucket of the bucket list.</summary>
-	internal sealed class uS { }
+	internal sealed class WasabiBucketEntry { }
 	/// <summary>An object of the object list.</summary>
-	internal sealed class uN { }
+	internal sealed class WasabiObjectEntry { }
 	/// <summary>A part of the part list of a multipart upload.</summary>
-	internal sealed class uq { }
+	internal sealed class WasabiPartEntry { }
 
 	/// <summary>The owner of a Wasabi client that takes its events.</summary>
-	internal interface vg {
+	internal interface IWasabiEventSink {
 		void FireFragmentComplete(int fragmentNumber, int fragmentCount, bool[] interrupt);
 		void FirePartList(int partNumber, string eTag, string lastModified, long size, string uploadId, string key, string storageClass);
 	}
 
 	/// <summary>A bucket's compliance settings (BucketComplianceConfiguration).</summary>
-	internal sealed class yy {
+	internal sealed class BucketComplianceSettings {
 		private string status = "", lockTime = "", isLocked = "", conditionalHold = "", deleteAfterRetention = "";
 		private int retentionDays = -1;
 
 		/// <summary>Clears every setting (retention days unset: -1).</summary>
-		public void U() {
+		public void Clear() {
 			status = lockTime = isLocked = conditionalHold = deleteAfterRetention = "";
 			retentionDays = -1;
 		}
 		/// <summary>Status ("enabled"/"disabled").</summary>
-		public void a(string value) { status = value ?? ""; }
-		public string b() { return status; }
+		public void SetStatus(string value) { status = value ?? ""; }
+		public string GetStatus() { return status; }
 		/// <summary>LockTime ("off" or a date).</summary>
-		public void r(string value) { lockTime = value ?? ""; }
-		public string T() { return lockTime; }
+		public void SetLockTime(string value) { lockTime = value ?? ""; }
+		public string GetLockTime() { return lockTime; }
 		/// <summary>IsLocked, as read.</summary>
-		public void b(string value) { isLocked = value ?? ""; }
+		public void SetIsLocked(string value) { isLocked = value ?? ""; }
 		/// <summary>RetentionDays (-1: unset).</summary>
-		public void l(int value) { retentionDays = value; }
-		public int r() { return retentionDays; }
+		public void SetRetentionDays(int value) { retentionDays = value; }
+		public int GetRetentionDays() { return retentionDays; }
 		/// <summary>ConditionalHold.</summary>
-		public void W(string value) { conditionalHold = value ?? ""; }
-		public string v() { return conditionalHold; }
+		public void SetConditionalHold(string value) { conditionalHold = value ?? ""; }
+		public string GetConditionalHold() { return conditionalHold; }
 		/// <summary>DeleteAfterRetention.</summary>
-		public void U(string value) { deleteAfterRetention = value ?? ""; }
-		public string I() { return deleteAfterRetention; }
+		public void SetDeleteAfterRetention(string value) { deleteAfterRetention = value ?? ""; }
+		public string GetDeleteAfterRetention() { return deleteAfterRetention; }
 	}
 
 	/// <summary>An object's compliance settings (ObjectComplianceConfiguration).</summary>
-	internal sealed class yv {
+	internal sealed class ObjectComplianceSettings {
 		private string retentionTime = "", conditionalHold = "", legalHold = "", sha256 = "";
 
 		/// <summary>Clears every setting.</summary>
-		public void C() { retentionTime = conditionalHold = legalHold = sha256 = ""; }
+		public void Clear() { retentionTime = conditionalHold = legalHold = sha256 = ""; }
 		/// <summary>RetentionTime.</summary>
-		public void C(string value) { retentionTime = value ?? ""; }
-		public string e() { return retentionTime; }
+		public void SetRetentionTime(string value) { retentionTime = value ?? ""; }
+		public string GetRetentionTime() { return retentionTime; }
 		/// <summary>ConditionalHold.</summary>
-		public void p(string value) { conditionalHold = value ?? ""; }
-		public string b() { return conditionalHold; }
+		public void SetConditionalHold(string value) { conditionalHold = value ?? ""; }
+		public string GetConditionalHold() { return conditionalHold; }
 		/// <summary>LegalHold.</summary>
-		public void U(string value) { legalHold = value ?? ""; }
-		public string o() { return legalHold; }
+		public void SetLegalHold(string value) { legalHold = value ?? ""; }
+		public string GetLegalHold() { return legalHold; }
 		/// <summary>SHA256, as read.</summary>
-		public void b(string value) { sha256 = value ?? ""; }
+		public void SetSha256(string value) { sha256 = value ?? ""; }
 	}
 
 	/// <summary>Writes a small XML document: elements opened, text elements, elements closed.</summary>
-	internal sealed class TT {
+	internal sealed class SimpleXmlWriter {
 		private readonly StringBuilder text = new StringBuilder();
 		private string lastValue = "";
 
 		/// <summary>Starts a document, with the XML declaration or without.</summary>
-		public void K(bool declaration) {
+		public void Start(bool declaration) {
 			text.Length = 0;
 			lastValue = "";
 			if (declaration) text.Append("<?xml version=\"1.0\" encoding=\"UTF-8\"?>");
 		}
 		/// <summary>Opens an element.</summary>
-		public void r(string name) { text.Append('<').Append(name).Append('>'); }
+		public void Open(string name) { text.Append('<').Append(name).Append('>'); }
 		/// <summary>Closes an element.</summary>
-		public void D(string name) { text.Append("</").Append(name).Append('>'); }
+		public void Close(string name) { text.Append("</").Append(name).Append('>'); }
 		/// <summary>An element with text.</summary>
-		public void b(string name, string value) {
+		public void TextElement(string name, string value) {
 			lastValue = value ?? "";
 			text.Append('<').Append(name).Append('>').Append(System.Security.SecurityElement.Escape(lastValue)).Append("</").Append(name).Append('>');
 		}
 		/// <summary>An element with a number.</summary>
-		public void T(string name, int value) { b(name, value.ToString(CultureInfo.InvariantCulture)); }
+		public void NumberElement(string name, int value) { TextElement(name, value.ToString(CultureInfo.InvariantCulture)); }
 		/// <summary>The last value written is this one (case ignored).</summary>
-		public bool eJ(string value) { return string.Equals(lastValue, value, StringComparison.OrdinalIgnoreCase); }
+		public bool LastValueIs(string value) { return string.Equals(lastValue, value, StringComparison.OrdinalIgnoreCase); }
 		/// <summary>The document.</summary>
-		public string K() { return text.ToString(); }
+		public string GetText() { return text.ToString(); }
 	}
 }

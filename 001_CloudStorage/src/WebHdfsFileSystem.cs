@@ -42,7 +42,7 @@ namespace CloudStorage
 			password.Clear();
 			basePath.Clear();
 			servicePrincipal.Clear();
-			contentBuffer.l();
+			contentBuffer.Reset();
 			requestParams.Clear();
 			fileStatuses.Clear();
 		}
@@ -106,11 +106,11 @@ namespace CloudStorage
 		}
 
 		public Byte[] GetContentBuffer() {
-			return contentBuffer.b();
+			return contentBuffer.GetBytes();
 		}
 
 		public void SetContentBuffer(Byte[] value) {
-			contentBuffer.I(value);
+			contentBuffer.Load(value);
 		}
 
 		public ObjectList2 GetFileStatuses()
@@ -155,24 +155,24 @@ namespace CloudStorage
 
 		protected internal async override Task<string> GetConfigValueAsync(CommandRequest request) {
 			String result;
-			if (request.H("CreatePermission")) {
-				if (request.a()) {
+			if (request.Matches("CreatePermission")) {
+				if (request.IsQuery()) {
 					result = createPermission.GetText();
 					return result;
 				}
-				createPermission.Set(request.U());
+				createPermission.Set(request.GetValue());
 			}
-			else if (request.H("HomeDir") && request.a()) {
+			else if (request.Matches("HomeDir") && request.IsQuery()) {
 				await this.GetHomeDirectoryAsync(ExtraBuffer);
 				result = ExtraBuffer.GetText();
 				return result;
 			}
-			else if (request.H("RecursiveDelete")) {
-				if (request.a()) {
+			else if (request.Matches("RecursiveDelete")) {
+				if (request.IsQuery()) {
 					result = (recursiveDelete ? "True" : "False");
 					return result;
 				}
-				recursiveDelete = request.T();
+				recursiveDelete = request.GetBool();
 			}
 			else {
 				String baseResult = await base.GetConfigValueAsync(request);
@@ -268,16 +268,16 @@ namespace CloudStorage
 			target.Append(targetFilePath);
 
 			SplitValues(sourceFilePaths, ",", sources, true, false, true);
-			if (sources.U() == 0) {
+			if (sources.Count() == 0) {
 				throw new ApiException(202,
 				                    "Invalid SourceFilePaths value; must contain at least one non-empty path.");
 			}
 
-			for (int index = 0; index < sources.U(); index++) {
-				if (l("/", sources.U(index), 1) != 0) {
+			for (int index = 0; index < sources.Count(); index++) {
+				if (l("/", sources.Get(index), 1) != 0) {
 					ExtraBuffer.Set("/");
-					ExtraBuffer.Append(sources.U(index));
-					sources.e(index, ExtraBuffer.GetText());
+					ExtraBuffer.Append(sources.Get(index));
+					sources.SetItem(index, ExtraBuffer.GetText());
 				}
 			}
 
@@ -386,7 +386,7 @@ namespace CloudStorage
 			BuildOperationUrl("TRUNCATE", filePath, url);
 			AddHeaderLong("newlength", newSize);
 			await SendCommandAsync(url.GetText(), 2, "");
-			v("/json/boolean");
+			SelectPath("/json/boolean");
 			return v();
 		}
 
@@ -481,8 +481,8 @@ namespace CloudStorage
 
 			BuildOperationUrl("GETHOMEDIRECTORY", "", url);
 			await SendCommandAsync(url.GetText(), 1, "");
-			v("/json/Path");
-			result.Set(I());
+			SelectPath("/json/Path");
+			result.Set(GetResponseText());
 		}
 
 		protected internal async Task FetchFileStatusAsync(String path, FileStatus status) {
@@ -507,32 +507,32 @@ namespace CloudStorage
 		}
 
 		private async Task FillContentSummaryAsync(ContentSummary summary) {
-			if (await l("/json/ContentSummary/directoryCount")) {
-				summary.J(Z());
+			if (await TrySelectAsync("/json/ContentSummary/directoryCount")) {
+				summary.J(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/fileCount")) {
-				summary.C(Z());
+			if (await TrySelectAsync("/json/ContentSummary/fileCount")) {
+				summary.C(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/quota")) {
-				summary.q(Z());
+			if (await TrySelectAsync("/json/ContentSummary/quota")) {
+				summary.q(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/length")) {
-				summary.D(Z());
+			if (await TrySelectAsync("/json/ContentSummary/length")) {
+				summary.D(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/spaceQuota")) {
-				summary.r(Z());
+			if (await TrySelectAsync("/json/ContentSummary/spaceQuota")) {
+				summary.r(GetResponseLong());
 			}
 
-			if (await l("/json/ContentSummary/spaceConsumed")) {
-				summary.e(Z());
+			if (await TrySelectAsync("/json/ContentSummary/spaceConsumed")) {
+				summary.e(GetResponseLong());
 			}
 
 			String typeQuotaPath = "/json/ContentSummary/typeQuota";
-			if (await l(typeQuotaPath))
+			if (await TrySelectAsync(typeQuotaPath))
 			{
 				int count = C();
 				int index = 1;
@@ -540,11 +540,11 @@ namespace CloudStorage
 				{
 					TextBuffer2 item = new TextBuffer2();
 					X(typeQuotaPath, index);
-					item.Set(I());
+					item.Set(GetResponseText());
 					q(typeQuotaPath, index, "/quota");
-					long quota = Z();
+					long quota = GetResponseLong();
 					q(typeQuotaPath, index, "/consumed");
-					long consumed = Z();
+					long consumed = GetResponseLong();
 
 					summary.R(quota, item.GetText(), consumed);
 
@@ -566,7 +566,7 @@ namespace CloudStorage
 				parentPath.Append('/');
 			}
 
-			v("/json/FileStatuses/FileStatus");
+			SelectPath("/json/FileStatuses/FileStatus");
 			count = C();
 
 			TextBuffer2 itemPath = new TextBuffer2();
@@ -589,58 +589,58 @@ namespace CloudStorage
 		}
 
 		private async Task FillFileStatusAsync(String jsonPath, FileStatus status) {
-			if (await t(jsonPath, "/accessTime")) {
-				status.e(Z());
+			if (await TrySelectAsync(jsonPath, "/accessTime")) {
+				status.e(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/blockSize")) {
-				status.K(Z());
+			if (await TrySelectAsync(jsonPath, "/blockSize")) {
+				status.K(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/childrenNum")) {
-				status.p(Z());
+			if (await TrySelectAsync(jsonPath, "/childrenNum")) {
+				status.p(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/group")) {
-				status.C(I());
+			if (await TrySelectAsync(jsonPath, "/group")) {
+				status.C(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/modificationTime")) {
-				status.T(Z());
+			if (await TrySelectAsync(jsonPath, "/modificationTime")) {
+				status.T(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/pathSuffix")) {
+			if (await TrySelectAsync(jsonPath, "/pathSuffix")) {
 				TextBuffer2 suffix = new TextBuffer2();
 
-				suffix.Set(I());
+				suffix.Set(GetResponseText());
 				status.H(suffix.GetText());
 			}
 
-			if (await t(jsonPath, "/owner")) {
-				status.r(I());
+			if (await TrySelectAsync(jsonPath, "/owner")) {
+				status.r(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/permission")) {
-				status.U(I());
+			if (await TrySelectAsync(jsonPath, "/permission")) {
+				status.U(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/replication")) {
-				status.S(g());
+			if (await TrySelectAsync(jsonPath, "/replication")) {
+				status.S(GetResponseInt());
 			}
 
-			if (await t(jsonPath, "/length")) {
-				status.q(Z());
+			if (await TrySelectAsync(jsonPath, "/length")) {
+				status.q(GetResponseLong());
 			}
 
-			if (await t(jsonPath, "/symlink")) {
-				status.Z(I());
+			if (await TrySelectAsync(jsonPath, "/symlink")) {
+				status.Z(GetResponseText());
 			}
 
-			if (await t(jsonPath, "/type")) {
-				if (p("DIRECTORY", I()) == 0) {
+			if (await TrySelectAsync(jsonPath, "/type")) {
+				if (CompareNamesExact("DIRECTORY", GetResponseText()) == 0) {
 					status.eX(1);
 				}
-				else if (p("SYMLINK", I()) == 0) {
+				else if (CompareNamesExact("SYMLINK", GetResponseText()) == 0) {
 					status.eX(2);
 				}
 				else {
@@ -697,7 +697,7 @@ namespace CloudStorage
 				useLocationUrl = true;
 				BeginNestedProgress(size);
 				if (sendBuffer) {
-					await WriteBytesAsync(location.GetText(), method, contentBuffer.b(), contentBuffer.r(), true);
+					await WriteBytesAsync(location.GetText(), method, contentBuffer.GetBytes(), contentBuffer.GetLength(), true);
 				} else {
 					await SendCommandAsync(location.GetText(), method, "");
 				}
@@ -714,7 +714,7 @@ namespace CloudStorage
 		}
 
 		private void CheckBooleanResult() {
-			v("/json/boolean");
+			SelectPath("/json/boolean");
 			if (!v()) {
 				throw new ApiException(600, "The operation failed for an unspecified reason (the server returned 'false')");
 			}
@@ -749,10 +749,10 @@ namespace CloudStorage
 		private void AddRequestParams(bool skipExisting) {
 			for (int index = 0; index < requestParams.Count; index++) {
 				QueryParam param = (QueryParam)requestParams[index];
-				if (skipExisting && ContainsHeader(AdditionalHeaders, param.x())) {
+				if (skipExisting && ContainsHeader(AdditionalHeaders, param.GetName())) {
 					continue;
 				}
-				AddHeader(param.x(), param.I());
+				AddHeader(param.GetName(), param.GetValue());
 			}
 		}
 
@@ -774,8 +774,8 @@ namespace CloudStorage
 				result.KeepRange(0, queryStart);
 				TextBuffer2 name = new TextBuffer2();
 				TextBuffer2 value = new TextBuffer2();
-				for (int index = 0; index < pairs.U(); index++) {
-					name.Set(pairs.U(index));
+				for (int index = 0; index < pairs.Count(); index++) {
+					name.Set(pairs.Get(index));
 					int equals = name.IndexOf('=');
 					if (equals < 0 || equals >= name.Length() - 1) {
 						value.Clear();
@@ -794,9 +794,9 @@ namespace CloudStorage
 			for (int index = 0; index < AdditionalHeaders.Count; index++) {
 				QueryParam param = (QueryParam)AdditionalHeaders[index];
 				result.Append(index > 0 ? '&' : '?');
-				result.AppendUrlEncoded(param.x());
+				result.AppendUrlEncoded(param.GetName());
 				result.Append('=');
-				result.AppendUrlEncoded(param.I());
+				result.AppendUrlEncoded(param.GetValue());
 			}
 		}
 
@@ -835,13 +835,13 @@ namespace CloudStorage
 
 			try
 			{
-				due.p(response.GetText());
-				await due.LP();
-				due.C("/json/RemoteException/exception");
-				message.Format("Server Error [%s]", I());
-				if (await l("/json/RemoteException/message")) {
+				JsonDocument.Load(response.GetText());
+				await JsonDocument.ParseAsync();
+				JsonDocument.SelectPath("/json/RemoteException/exception");
+				message.Format("Server Error [%s]", GetResponseText());
+				if (await TrySelectAsync("/json/RemoteException/message")) {
 					message.Append(": ");
-					message.Append(I());
+					message.Append(GetResponseText());
 				}
 			}
 			catch (Exception)

@@ -118,39 +118,39 @@ namespace CloudStorage {
 	}
 
 	/// <summary>The steps of a path, split at a separator; empty steps are dropped.</summary>
-	internal sealed class mfN {
+	internal sealed class PathSteps {
 		private readonly string[] steps;
 		private int next;
 
-		public mfN(string text, string separator) {
+		public PathSteps(string text, string separator) {
 			steps = (text ?? "").Split(new[] { separator }, StringSplitOptions.RemoveEmptyEntries);
 		}
 
 		/// <summary>True while a step is left.</summary>
-		public bool q() { return next < steps.Length; }
+		public bool HasNext() { return next < steps.Length; }
 
 		public string Next() { return steps[next++]; }
 	}
 
 	/// <summary>A compiled pattern.</summary>
-	internal sealed class mmu {
+	internal sealed class RegexPattern {
 		private readonly Regex regex;
 
-		public mmu(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
+		public RegexPattern(string pattern) { regex = new Regex(pattern, RegexOptions.CultureInvariant); }
 
 		/// <summary>The first match in text.</summary>
-		public mmT C(string text) { return new mmT(regex.Match(text ?? "")); }
+		public RegexMatch Match(string text) { return new RegexMatch(regex.Match(text ?? "")); }
 	}
 
-	/// <summary>A match of an mmu pattern: M() found, o(n) group text, S() moves to the next match.</summary>
-	internal sealed class mmT {
+	/// <summary>A match of a RegexPattern: Success() found, Group(n) group text, NextMatch() moves to the next match.</summary>
+	internal sealed class RegexMatch {
 		private Match match;
 
-		public mmT(Match match) { this.match = match; }
+		public RegexMatch(Match match) { this.match = match; }
 
-		public bool M() { return match.Success; }
-		public string o(int group) { return match.Groups[group].Value; }
-		public bool S() {
+		public bool Success() { return match.Success; }
+		public string Group(int group) { return match.Groups[group].Value; }
+		public bool NextMatch() {
 			match = match.NextMatch();
 			return match.Success;
 		}
@@ -225,10 +225,10 @@ namespace CloudStorage {
 		/// "." and "..". On an absolute path this element is the document root and the first step names it.
 		/// Returns null when a step finds nothing.
 		/// </summary>
-		public XmlNode e(mfN steps, bool absolute) {
+		public XmlNode e(PathSteps steps, bool absolute) {
 			XmlNode node = this;
 			bool first = absolute;
-			while (steps.q() && node != null) {
+			while (steps.HasNext() && node != null) {
 				string step = steps.Next();
 				if (step.Equals(".")) { first = false; continue; }
 				if (step.Equals("..")) { node = node.parent; first = false; continue; }
@@ -277,7 +277,7 @@ namespace CloudStorage {
 				stream = new FileUploadStream(path);
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.b(ex));
+				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.ErrorMessage(ex));
 			}
 			await U(parser, stream, true);
 		}
@@ -292,7 +292,7 @@ namespace CloudStorage {
 				parser.SetXPath("/");
 			}
 			finally {
-				if (close) stream.uy();
+				if (close) stream.CloseStream();
 			}
 		}
 	}
@@ -311,7 +311,7 @@ namespace CloudStorage {
 				text = File.ReadAllText(path);
 			}
 			catch (IOException ex) {
-				throw new ApiException(ex, 303, "Could not read DTD file: " + ApiException.b(ex));
+				throw new ApiException(ex, 303, "Could not read DTD file: " + ApiException.ErrorMessage(ex));
 			}
 			Dictionary<string, List<string[]>> defaults = new Dictionary<string, List<string[]>>();
 			foreach (Match list in AttList.Matches(text)) {

@@ -87,162 +87,162 @@ namespace CloudStorage {
     /// Names not handled here go to the base class.
     /// </summary>
     protected internal override async Task<string> G(CommandRequest request) {
-      if (request.H("IgnoreBadAttributePrefixes")) {
-        if (request.a()) {
+      if (request.Matches("IgnoreBadAttributePrefixes")) {
+        if (request.IsQuery()) {
           return GetIgnoreBadAttributePrefixes().ToString() ?? "";
         }
         else {
-          SetIgnoreBadAttributePrefixes(request.T());
+          SetIgnoreBadAttributePrefixes(request.GetBool());
           return "";
         }
       }
-      if (request.H("IgnoreBadElementPrefixes")) {
-        if (request.a()) {
+      if (request.Matches("IgnoreBadElementPrefixes")) {
+        if (request.IsQuery()) {
           return GetIgnoreBadElementPrefixes().ToString() ?? "";
         }
         else {
-          SetIgnoreBadElementPrefixes(request.T());
+          SetIgnoreBadElementPrefixes(request.GetBool());
           return "";
         }
       }
-      if (request.H("CacheContent")) {
-        if (request.a()) {
+      if (request.Matches("CacheContent")) {
+        if (request.IsQuery()) {
           return GetCacheContent().ToString() ?? "";
         }
         else {
-          SetCacheContent(request.T());
+          SetCacheContent(request.GetBool());
           return "";
         }
       }
-      if (request.H("DisableEvalEntityEvent")) {
-        if (request.a()) {
+      if (request.Matches("DisableEvalEntityEvent")) {
+        if (request.IsQuery()) {
           return GetDisableEvalEntityEvent().ToString() ?? "";
         }
         else {
-          SetDisableEvalEntityEvent(request.T());
+          SetDisableEvalEntityEvent(request.GetBool());
           return "";
         }
       }
-      if (request.H("HTMLComments")) {
-        if (request.a()) {
+      if (request.Matches("HTMLComments")) {
+        if (request.IsQuery()) {
           return htmlComments.ToString() ?? "";
         }
         else {
-          htmlComments = request.T();
+          htmlComments = request.GetBool();
           return "";
         }
       }
-      if (request.H("ResolveXPathOnSet")) {
-        if (request.a()) {
+      if (request.Matches("ResolveXPathOnSet")) {
+        if (request.IsQuery()) {
           return resolveXPathOnSet.ToString() ?? "";
         }
         else {
-          resolveXPathOnSet = request.T();
+          resolveXPathOnSet = request.GetBool();
           return "";
         }
       }
-      if (request.H("CustomNamespace")) {
-        if (request.a()) {
+      if (request.Matches("CustomNamespace")) {
+        if (request.IsQuery()) {
           return "";
         }
         else {
-          AddCustomNamespace(request.U());
+          AddCustomNamespace(request.GetValue());
           return "";
         }
       }
-      if (request.H("PreserveWhitespace")) {
-        if (request.a()) {
+      if (request.Matches("PreserveWhitespace")) {
+        if (request.IsQuery()) {
           return preserveWhitespace.ToString() ?? "";
         }
         else {
-          preserveWhitespace = request.T();
+          preserveWhitespace = request.GetBool();
           return "";
         }
       }
-      if (request.H("ErrorOnEmptyAttr")) {
-        if (request.a()) {
+      if (request.Matches("ErrorOnEmptyAttr")) {
+        if (request.IsQuery()) {
           return errorOnEmptyAttr.ToString() ?? "";
         }
         else {
-          errorOnEmptyAttr = request.T();
+          errorOnEmptyAttr = request.GetBool();
           return "";
         }
       }
-      if (request.H("HasXPath")) {
-        if (!request.a()) {
-          return HasXPath(request.U()).ToString() ?? "";
+      if (request.Matches("HasXPath")) {
+        if (!request.IsQuery()) {
+          return HasXPath(request.GetValue()).ToString() ?? "";
         }
       }
-      if (request.H("CheckPendingException")) {
-        if (request.a()) {
+      if (request.Matches("CheckPendingException")) {
+        if (request.IsQuery()) {
           return checkPendingException.ToString() ?? "";
         }
         else {
-          checkPendingException = request.T();
+          checkPendingException = request.GetBool();
           return "";
         }
       }
-      if (request.H("AllowLeadingDigit")) {
-        if (request.a()) {
+      if (request.Matches("AllowLeadingDigit")) {
+        if (request.IsQuery()) {
           return GetAllowLeadingDigit().ToString() ?? "";
         }
         else {
-          SetAllowLeadingDigit(request.T());
+          SetAllowLeadingDigit(request.GetBool());
           return "";
         }
       }
-      if (request.H("XContents")) {
-        if (request.a()) {
+      if (request.Matches("XContents")) {
+        if (request.IsQuery()) {
           return GetContentXml();
         }
       }
-      if (request.H("RawText")) {
-        if (request.a()) {
+      if (request.Matches("RawText")) {
+        if (request.IsQuery()) {
           return GetRawText();
         }
       }
-      if (request.H("StringProcessingOptions")) {
-        if (request.a()) {
+      if (request.Matches("StringProcessingOptions")) {
+        if (request.IsQuery()) {
           return GetStringProcessingOptions().ToString() ?? "";
         }
         else {
-          SetStringProcessingOptions(request.J());
+          SetStringProcessingOptions(request.GetInt());
           return "";
         }
       }
       // Without caching, bufferOffset is added to turn a buffer-local index into an offset from
       // the start of the input.
-      if (request.H("CurrentElementOffset")) {
-        if (request.a()) {
+      if (request.Matches("CurrentElementOffset")) {
+        if (request.IsQuery()) {
           if (!cacheContent) return (bufferOffset + elementStart).ToString() ?? "";
           else return elementStart.ToString() ?? "";
         }
       }
-      if (request.H("ValidateLessThanSign")) {
-        if (request.a()) {
+      if (request.Matches("ValidateLessThanSign")) {
+        if (request.IsQuery()) {
           return validateLessThanSign.ToString() ?? "";
         }
         else {
-          validateLessThanSign = request.T();
+          validateLessThanSign = request.GetBool();
           return "";
         }
       }
-      if (request.H("AllowReservedCharacters")) {
-        if (request.a()) {
+      if (request.Matches("AllowReservedCharacters")) {
+        if (request.IsQuery()) {
           if (allowReservedCharacters) return "True";
           else return "False";
         }
         else {
-          allowReservedCharacters = request.T();
+          allowReservedCharacters = request.GetBool();
           return "";
         }
       }
-      if (request.H("TreatEntityAsText")) {
-        if (request.a()) {
+      if (request.Matches("TreatEntityAsText")) {
+        if (request.IsQuery()) {
           return GetTreatEntityAsText().ToString() ?? "";
         }
         else {
-          SetTreatEntityAsText(request.T());
+          SetTreatEntityAsText(request.GetBool());
           return "";
         }
       }
@@ -289,8 +289,8 @@ namespace CloudStorage {
     public void AddCustomNamespace(string value) {
       int colon = value.IndexOf(":", StringComparison.Ordinal);
       if (colon > -1) {
-        string prefix = StringUtil2.K(value, 0, colon);
-        string uri = StringUtil2.md(value, colon + 1);
+        string prefix = StringUtil2.Substring(value, 0, colon);
+        string uri = StringUtil2.SubstringFrom(value, colon + 1);
         NamespaceDeclaration declaration = new NamespaceDeclaration(uri, prefix);
         if (collectNamespaces) Namespaces.Add(declaration);
         int depth = nameStack.Count;
@@ -341,8 +341,8 @@ namespace CloudStorage {
     /// </summary>
     public string GetAttributeValue() {
       if (attributeValueBuffered) {
-        if (tokenStart < tokenEnd) attributeValue.uz(Chars.ToString(tokenStart, tokenEnd - tokenStart));
-        return attributeValue.M();
+        if (tokenStart < tokenEnd) attributeValue.Append(Chars.ToString(tokenStart, tokenEnd - tokenStart));
+        return attributeValue.GetText();
       }
       else {
         return (tokenEnd > tokenStart) ? Chars.ToString(tokenStart, tokenEnd - tokenStart) : "";
@@ -452,14 +452,14 @@ namespace CloudStorage {
       detectedEncoding = "";
       bool isUtf16 = false;
       ByteBuffer3 header = new ByteBuffer3();
-      int b0 = stream.uA() & 0xFF;
-      int b1 = stream.uA() & 0xFF;
-      int b2 = stream.uA() & 0xFF;
+      int b0 = stream.ReadByte() & 0xFF;
+      int b1 = stream.ReadByte() & 0xFF;
+      int b2 = stream.ReadByte() & 0xFF;
       if ((b0 == 0xEF && b1 == 0xBB && b2 == 0xBF)) {
         detectedEncoding = "UTF-8";
       }
       else {
-        int b3 = stream.uA() & 0xFF;
+        int b3 = stream.ReadByte() & 0xFF;
         if ((b0 == 0 && b1 == 0 && b2 == 0xFE && b3 == 0xFF)) {
           detectedEncoding = "UTF-32BE";
         }
@@ -477,7 +477,7 @@ namespace CloudStorage {
         // An empty result here means no byte-order mark was found, so the four bytes are part of
         // the document and are kept. After a UTF-16 mark, only the two bytes that follow it are
         // content.
-        if (!StringUtil2.VH(detectedEncoding)) {
+        if (!StringUtil2.IsNullOrEmpty(detectedEncoding)) {
           if (!isUtf16) return;
           header.J(new byte[] { (byte)b2, (byte)b3 });
         }
@@ -500,13 +500,13 @@ namespace CloudStorage {
         // character, so the loop below keeps adding bytes until the decoded text itself ends with
         // '>'.
         do {
-          current = (byte)(stream.uA() & 0xFF);
-          header.n(current);
+          current = (byte)(stream.ReadByte() & 0xFF);
+          header.AppendByte(current);
         } while (current != 0x3E && stream.uB() > 0);
-        string declaration = StringUtil2.mA(header.M(), detectedEncoding);
+        string declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
         while (!declaration.EndsWith(">", StringComparison.Ordinal) && stream.uB() > 0) {
-          header.n((byte)(stream.uA() & 0xFF));
-          declaration = StringUtil2.mA(header.M(), detectedEncoding);
+          header.AppendByte((byte)(stream.ReadByte() & 0xFF));
+          declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
         }
         await AppendTextAsync(declaration);
       }
@@ -527,7 +527,7 @@ namespace CloudStorage {
         }
       }
       catch (System.IO.IOException ex) {
-        throw new ApiException(ex, 305, ApiException.b(ex));
+        throw new ApiException(ex, 305, ApiException.ErrorMessage(ex));
       }
     }
     /// <summary>
@@ -560,7 +560,7 @@ namespace CloudStorage {
           if (Root != null) SetXPath("/");
         }
         catch (System.IO.IOException ex) {
-          throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.b(ex));
+          throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.ErrorMessage(ex));
         }
       }
       finally {
@@ -574,7 +574,7 @@ namespace CloudStorage {
         }
         if (reader == null && file != null) {
           try {
-            file.uy();
+            file.CloseStream();
           }
           catch (Exception) { }
         }
@@ -786,7 +786,7 @@ namespace CloudStorage {
       currentXPath = "";
       cachedXPath = "";
       cachedXPathNode = null;
-      D(null);
+      SetPendingError(null);
     }
     /// <summary>
     /// Ends the input. Any text after the last tag is flushed with trailing whitespace split off.
@@ -885,7 +885,7 @@ namespace CloudStorage {
         bool absolute = false;
         if (xpath.StartsWith("/", StringComparison.Ordinal)) {
           absolute = true;
-          xpath = StringUtil2.md(xpath, 1);
+          xpath = StringUtil2.SubstringFrom(xpath, 1);
         }
         XmlNode node = null;
         if ((absolute || Current == null)) {
@@ -894,8 +894,8 @@ namespace CloudStorage {
         else {
           node = Current;
         }
-        mfN steps = new mfN(xpath, "/");
-        if (steps.q() && node != null) {
+        PathSteps steps = new PathSteps(xpath, "/");
+        if (steps.HasNext() && node != null) {
           node = node.e(steps, absolute);
         }
         cachedXPathNode = node;
@@ -1026,21 +1026,21 @@ namespace CloudStorage {
     private void DecodeEntity(StringBuilder source, int start, int stop, TextBuilder output) {
       int length = stop - start;
       if ((length == 2 && source[start] == 'l' && source[start + 1] == 't'))
-        output.uz('<');
+        output.Append('<');
       else if ((length == 2 && source[start] == 'g' && source[start + 1] == 't'))
-        output.uz('>');
+        output.Append('>');
       else if ((length == 3 && source[start] == 'a' && source[start + 1] == 'm' && source[start + 2] == 'p'))
-        output.uz('&');
+        output.Append('&');
       else if ((length == 4 && source[start] == 'a' && source[start + 1] == 'p' && source[start + 2] == 'o' && source[start + 3] == 's'))
-        output.uz('\'');
+        output.Append('\'');
       else if ((length == 4 && source[start] == 'q' && source[start + 1] == 'u' && source[start + 2] == 'o' && source[start + 3] == 't'))
-        output.uz('\"');
+        output.Append('\"');
       else if (length > 0 && source[start] == '#') {
         try {
           if (source[start + 1] == 'x')
-            output.uz((char)StringUtil2.Vn(source.ToString(start + 2, stop - (start + 2))));
+            output.Append((char)StringUtil2.Vn(source.ToString(start + 2, stop - (start + 2))));
           else
-            output.uz((char)int.Parse(source.ToString(start + 1, stop - (start + 1))));
+            output.Append((char)int.Parse(source.ToString(start + 1, stop - (start + 1))));
         }
         catch (Exception) { }
       }
@@ -1057,15 +1057,15 @@ namespace CloudStorage {
       if (buildDom || stringProcessingOptions == 1) {
         DecodeEntity(Chars, entityStart, entityEnd, result);
       }
-      if (result.x() == 0) {
+      if (result.GetLength() == 0) {
         string entityName = Substring(entityStart, entityEnd);
         // A bare '&' followed by a non-name character leaves an empty name. In strict, non-lenient
         // mode that is an error.
-        if (!IsLenient() && StringUtil2.VH(entityName)) throw new ApiException(204, "Unescaped character " + Chars[entityStart - 1] + " in the XML");
-        result.uz('&');
-        result.uz(entityName);
+        if (!IsLenient() && StringUtil2.IsNullOrEmpty(entityName)) throw new ApiException(204, "Unescaped character " + Chars[entityStart - 1] + " in the XML");
+        result.Append('&');
+        result.Append(entityName);
         if (terminator == ';')
-          result.uz(terminator);
+          result.Append(terminator);
       }
       // The handler may replace the value. OnEvalEntity passes it in a one-element array and reads
       // the slot back.
@@ -1073,7 +1073,7 @@ namespace CloudStorage {
         string entityKey = Substring(entityStart, entityEnd);
         OnEvalEntity(entityKey, result);
       }
-      return result.M();
+      return result.GetText();
     }
     /// <summary>
     /// Interns the tag name. In strict mode a namespace scope is opened and the name is pushed for
@@ -1101,7 +1101,7 @@ namespace CloudStorage {
       if (strict && attributeName.StartsWith("xmlns", StringComparison.Ordinal)) {
         string prefix = "";
         int colon = attributeName.IndexOf(":", StringComparison.Ordinal);
-        if (colon > 0) prefix = StringUtil2.md(attributeName, colon + 1);
+        if (colon > 0) prefix = StringUtil2.SubstringFrom(attributeName, colon + 1);
         string uri = GetToken();
         NamespaceDeclaration declaration = new NamespaceDeclaration(uri, prefix);
         if (collectNamespaces) {
@@ -1150,7 +1150,7 @@ namespace CloudStorage {
     /// building or strict mode resolves namespaces; otherwise the namespace is reported as empty.
     /// </summary>
     private void StartElement(bool selfClosing) {
-      if (elementName.Length == 6 && StringUtil2.my("SCRIPT", elementName)) {
+      if (elementName.Length == 6 && StringUtil2.EqualsIgnoreCase("SCRIPT", elementName)) {
         inScript = true;
       }
       if (buildDom || strict) {
@@ -1186,7 +1186,7 @@ namespace CloudStorage {
     private void EndElement(bool selfClosing) {
       FlushText(0);
       string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
-      if (inScript && StringUtil2.my(name, "SCRIPT")) {
+      if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
       if (buildDom || strict) {
@@ -1247,7 +1247,7 @@ namespace CloudStorage {
     private async Task EndElementAsync(bool selfClosing) {
       FlushText(0);
       string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
-      if (inScript && StringUtil2.my(name, "SCRIPT")) {
+      if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
       if (buildDom || strict) {
@@ -1316,18 +1316,18 @@ namespace CloudStorage {
       if (tokenStart < tokenEnd) text = Substring(tokenStart, tokenEnd); else text = "";
       int space = text.IndexOf(" ", StringComparison.Ordinal);
       if (space > -1) {
-        string rest = StringUtil2.md(text, space + 1);
+        string rest = StringUtil2.SubstringFrom(text, space + 1);
         // AttributePattern yields name=value pairs from the instruction body. Group 1 is the name,
         // group 3 is the value, and the back-reference closes the value with the same quote that
         // opened it.
-        mmT match = AttributePattern.C(rest);
-        if (match.M()) {
+        RegexMatch match = AttributePattern.Match(rest);
+        if (match.Success()) {
           do {
-            string name = match.o(1);
-            string value = match.o(3);
+            string name = match.Group(1);
+            string value = match.Group(3);
             // Records the declared encoding so that the stream and file readers set up after
             // DetectEncodingAsync decode the rest of the input with it.
-            if (StringUtil2.my(name, "encoding")) {
+            if (StringUtil2.EqualsIgnoreCase(name, "encoding")) {
               detectedEncoding = value;
             }
             if (streamAttributes) {
@@ -1336,7 +1336,7 @@ namespace CloudStorage {
             else {
               Attributes.Add(new XmlAttribute(name, "", "", value));
             }
-          } while (match.S());
+          } while (match.NextMatch());
         }
       }
       OnProcessingInstruction(text);
@@ -1396,8 +1396,8 @@ namespace CloudStorage {
       int colon = qualifiedName.IndexOf(':');
       string localName, prefix;
       if (colon > 0) {
-        localName = StringUtil2.md(qualifiedName, colon + 1);
-        prefix = StringUtil2.K(qualifiedName, 0, colon);
+        localName = StringUtil2.SubstringFrom(qualifiedName, colon + 1);
+        prefix = StringUtil2.Substring(qualifiedName, 0, colon);
       }
       else {
         localName = qualifiedName;
@@ -1444,7 +1444,7 @@ namespace CloudStorage {
     private string StripPrefix(string name) {
       int colon = name.IndexOf(':');
       if (colon > 0) {
-        return StringUtil2.md(name, colon + 1);
+        return StringUtil2.SubstringFrom(name, colon + 1);
       }
       else {
         return name;
@@ -1500,11 +1500,11 @@ namespace CloudStorage {
       string prefix = "";
       int colon = name.IndexOf(':');
       if (colon > 0) {
-        prefix = StringUtil2.K(name, 0, colon);
+        prefix = StringUtil2.Substring(name, 0, colon);
         if (prefix.Equals("xml")) {
           uri = "http://www.w3.org/XML/1998/namespace";
         }
-        localName = StringUtil2.md(name, colon + 1);
+        localName = StringUtil2.SubstringFrom(name, colon + 1);
       }
       uri = ResolveAttributeNamespace(prefix);
       return new QualifiedName(prefix, localName, uri, name);
@@ -1618,8 +1618,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  if (tokenEnd > tokenStart) attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  if (tokenEnd > tokenStart) attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   state = 7;
                   if (ch != ';') {
                     position--;
@@ -1642,8 +1642,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 11;
                   if (ch != ';') {
@@ -1665,8 +1665,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 12;
                   if (ch != ';') {
@@ -2075,7 +2075,7 @@ namespace CloudStorage {
                   state = 15;
                   entityStart = position;
                   attributeValueBuffered = true;
-                  attributeValue.M(0);
+                  attributeValue.SetLength(0);
                   break;
                 default:
                   tokenStart = position - 1;
@@ -2127,7 +2127,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2149,7 +2149,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2289,8 +2289,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  if (tokenEnd > tokenStart) attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  if (tokenEnd > tokenStart) attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   state = 7;
                   if (ch != ';') {
                     position--;
@@ -2310,8 +2310,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 11;
                   if (ch != ';') {
@@ -2332,8 +2332,8 @@ namespace CloudStorage {
                   rawEnd = position;
                   entityEnd = position - 1;
                   string text = ResolveEntity(ch);
-                  attributeValue.uz(Substring(tokenStart, tokenEnd));
-                  attributeValue.uz(text);
+                  attributeValue.Append(Substring(tokenStart, tokenEnd));
+                  attributeValue.Append(text);
                   tokenEnd = tokenStart = entityEnd;
                   state = 12;
                   if (ch != ';') {
@@ -2706,7 +2706,7 @@ namespace CloudStorage {
                   state = 15;
                   entityStart = position;
                   attributeValueBuffered = true;
-                  attributeValue.M(0);
+                  attributeValue.SetLength(0);
                   break;
                 default:
                   tokenStart = position - 1;
@@ -2754,7 +2754,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2776,7 +2776,7 @@ namespace CloudStorage {
                 if (ch == '&' && !treatEntityAsText) {
                   if (!attributeValueBuffered) {
                     attributeValueBuffered = true;
-                    attributeValue.M(0);
+                    attributeValue.SetLength(0);
                   }
                   tokenEnd = position - 1;
                   entityStart = position;
@@ -2840,12 +2840,12 @@ namespace CloudStorage {
         Array.Copy(CharClasses, 0, charClasses, 0, CharClasses.Length);
       }
     }
-    private static mmu AttributePattern;
+    private static RegexPattern AttributePattern;
     public static byte[] CharClasses;
     static XmlTextParser() {
       // Matches name=value. The value is either single-quoted, double-quoted or a bare run of word
       // characters. The lookbehinds pick the body that fits the opening quote.
-      AttributePattern = new mmu("(\\w*)=(\"|')?((?:(?<=')[^']*)|(?:(?<=\")[^\"]*)|[\\w]*)\\2?");
+      AttributePattern = new RegexPattern("(\\w*)=(\"|')?((?:(?<=')[^']*)|(?:(?<=\")[^\"]*)|[\\w]*)\\2?");
       // Static table indexed by UTF-16 code unit. Bit 1 is whitespace (space, tab, LF, CR, form
       // feed). Bits 2 and 4 mark the NameStartChar ranges of XML 1.0, and the later loops add bit
       // 4 only, for the NameChar extras: '-', '.', digits, U+00B7, combining marks and U+203F to
@@ -2985,11 +2985,11 @@ namespace CloudStorage {
     /// </summary>
     public void OnEvalEntity(string entity, TextBuilder value) {
       if (handler != null) {
-        string[] result = new string[] { value.M() };
+        string[] result = new string[] { value.GetText() };
 
         handler.As(entity, result);
-        value.M(0);
-        value.uz(result[0]);
+        value.SetLength(0);
+        value.Append(result[0]);
       }
     }
     public void OnStartElement(string namespaceUri, string localName, string qualifiedName, bool selfClosing) {

@@ -97,7 +97,7 @@ namespace CloudStorage {
             // after a reset.
             searchFilters.Clear();
             previewEntries.Clear();
-            content.l();
+            content.Reset();
             searchQuery.Clear();
             folderScope.Clear();
             locale.Clear();
@@ -217,10 +217,10 @@ namespace CloudStorage {
             deleteEnabled = value;
         }
         public byte[] GetContent() {
-            return content.b();
+            return content.GetBytes();
         }
         public void SetContent(byte[] value) {
-            content.I(value);
+            content.Load(value);
         }
         public string GetSearchQuery() {
             return searchQuery.GetText();
@@ -452,7 +452,7 @@ namespace CloudStorage {
             if (this.GetLength(key) == 0) return null; else {
                 for (int index = 0; index < previewEntries.Count; index++) {
                     UploadPlan entry = (UploadPlan)previewEntries[index];
-                    if (!(CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).p(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
+                    if (!(CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).CompareNamesExact(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
                 }
                 return null;
             }
@@ -616,7 +616,7 @@ namespace CloudStorage {
             // Search filters are registered before the parameters already present in the url.
             for (int index = 0; index < searchFilters.Count; index++) {
                 QueryParam param = (QueryParam)searchFilters[index];
-                jR(param.x(), param.I());
+                AddHeader(param.GetName(), param.GetValue());
             }
             // The query string after the '?' is split on '&'. The url is then cut back to its part
             // before '?' and rebuilt below from the collected parameters.
@@ -628,19 +628,19 @@ namespace CloudStorage {
                 TextBuffer2 name = new TextBuffer2();
                 TextBuffer2 value = new TextBuffer2();
                 int partIndex = 0;
-                while (partIndex < parts.U()) {
-                    name.Set(parts.U(partIndex));
+                while (partIndex < parts.Count()) {
+                    name.Set(parts.Get(partIndex));
                     int separator = name.IndexOf('=');
                     // A part with no '=', or whose '=' is its last character, is registered whole
                     // as the name with an empty value. A part beginning with '=' matches neither
                     // branch and is dropped.
                     if (separator < 0 || !(separator < name.Length() - 1)) {
                         value.Clear();
-                        jR(name.GetText(), value.GetText());
+                        AddHeader(name.GetText(), value.GetText());
                     } else if (separator > 0) {
                         value.Set(name.SubstringFrom(separator + 1));
                         name.KeepRange(0, separator);
-                        jR(name.GetText(), value.GetText());
+                        AddHeader(name.GetText(), value.GetText());
                     }
                     partIndex++;
                 }
@@ -650,9 +650,9 @@ namespace CloudStorage {
             for (int index = 0; index < AdditionalHeaders.Count; index++) {
                 QueryParam param = (QueryParam)AdditionalHeaders[index];
                 output.Append(index > 0 ? '&' : '?');
-                output.AppendUrlEncoded(param.x());
+                output.AppendUrlEncoded(param.GetName());
                 output.Append('=');
-                output.AppendUrlEncoded(param.I());
+                output.AppendUrlEncoded(param.GetValue());
             }
         }
         protected internal override void ResetTransferState() {

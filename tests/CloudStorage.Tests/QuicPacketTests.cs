@@ -32,7 +32,7 @@ namespace CloudStorage.Tests {
       Assert.IsType<InitialPacket>(packet);
       Assert.Equal(1L, packet.r());
       Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.o(((InitialPacket)packet).v()));
-      Assert.Equal(0, reader.a());
+      Assert.Equal(0, reader.GetRemaining());
       ObjectList2 frames = packet.x();
       Assert.Equal(2, frames.Count);
       Assert.Equal(0L, ((AckFrame2)frames[0]).GetLargestAcked());
@@ -62,7 +62,7 @@ namespace CloudStorage.Tests {
       PacketBuffer2 output = new PacketBuffer2(new byte[1500]);
       output.ResetBuffer();
       initial.Ad(output, tls);
-      byte[] sent = output.l();
+      byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
       byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
@@ -72,8 +72,8 @@ namespace CloudStorage.Tests {
       byte[] copy = (byte[])sent.Clone();
       int pnLength = keys.UnprotectHeader(copy, 0, 18);
       Assert.Equal(4, pnLength);
-      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.U(copy, 0, 22)));
-      byte[] plain = keys.Open(2L, StringUtil2.U(copy, 0, 22), StringUtil2.U(copy, 22, copy.Length - 22));
+      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.Copy(copy, 0, 22)));
+      byte[] plain = keys.Open(2L, StringUtil2.Copy(copy, 0, 22), StringUtil2.Copy(copy, 22, copy.Length - 22));
       ObjectList2 frames = Frame2.ParseFrames(plain);
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
       Assert.Equal(2, frames.Count);
