@@ -18,8 +18,7 @@ namespace CloudStorage {
 		private TextBuffer issuer = new TextBuffer();
 
 		/// <summary>
-		/// Clears every field in place and keeps the existing buffer objects, so clones made
-		/// earlier still share them.
+		/// Clears every field in place and keeps the existing buffer objects.
 		/// </summary>
 		public void ClearAll()
 		{
@@ -138,11 +137,28 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// MemberwiseClone copies references only, so a clone shares the same TextBuffer objects as
-		/// the original and a setter called on either one affects both.
+		/// Each TextBuffer is copied into a new object, so a clone and the original can be
+		/// changed independently.
 		/// </summary>
 		public object Clone() {
-			return MemberwiseClone();
+			AuthOptions copy = (AuthOptions)MemberwiseClone();
+			copy.clientId = CopyBuffer(clientId);
+			copy.clientSecret = CopyBuffer(clientSecret);
+			copy.redirectUri = CopyBuffer(redirectUri);
+			copy.scope = CopyBuffer(scope);
+			copy.audience = CopyBuffer(audience);
+			copy.username = CopyBuffer(username);
+			copy.password = CopyBuffer(password);
+			copy.realm = CopyBuffer(realm);
+			copy.issuer = CopyBuffer(issuer);
+			return copy;
+		}
+
+		private static TextBuffer CopyBuffer(TextBuffer source)
+		{
+			TextBuffer copy = new TextBuffer();
+			copy.Set(source.GetText());
+			return copy;
 		}
 
 	}
