@@ -76,7 +76,7 @@ namespace CloudStorage
 			// Any empty optional headers are represented by an empty line.
 			int prevIndex = 0;
 			int headerIndex;
-			// Each search starts just after the last matched header. This relies on the sort above
+			// Each search except If-Match starts just after the last matched header. This relies on the sort above
 			// leaving these headers in the order they are read here; a header placed before an
 			// earlier match is not found.
 			if ((headerIndex = search(httpHeaders, "Content-Encoding", prevIndex)) > -1)
@@ -117,6 +117,7 @@ namespace CloudStorage
 
 			// Date header should always be empty because we use x-ms-Date.
 			mCanonicalizedString.Append('\n');
+			int ifMatchStart = prevIndex;
 			if ((headerIndex = search(httpHeaders, "If-Modified-Since", prevIndex)) > -1)
 			{
 				mCanonicalizedString.Append(GetHeaderAt(httpHeaders, headerIndex));
@@ -124,10 +125,10 @@ namespace CloudStorage
 			}
 
 			mCanonicalizedString.Append('\n');
-			if ((headerIndex = search(httpHeaders, "If-Match", prevIndex)) > -1)
+			if ((headerIndex = search(httpHeaders, "If-Match", ifMatchStart)) > -1)
 			{
 				mCanonicalizedString.Append(GetHeaderAt(httpHeaders, headerIndex));
-				prevIndex = headerIndex + 1;
+				prevIndex = Math.Max(prevIndex, headerIndex + 1);
 			}
 			
       mCanonicalizedString.Append('\n');
