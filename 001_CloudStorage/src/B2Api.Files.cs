@@ -230,7 +230,7 @@ namespace CloudStorage
             // A listing call continues from the stored cursor only when the previous call used the
             // same mode and a cursor is held: lastObjectKey_ for versions (mode 2), startFileName_
             // otherwise.
-            bool isContinuing = lastListMode_ == ListMode && ((ListMode == 2 && lastObjectKey_.Length > 0) || startFileName_.Length > 0);
+            bool isContinuing = lastListMode_ == ListMode && ((ListMode == 2 && lastObjectKey_.Length > 0) || (ListMode != 2 && startFileName_.Length > 0));
 
             // A remote path stands in as the prefix only when no prefix was given explicitly, and
             // once copied it stays in prefix_ for later calls.
