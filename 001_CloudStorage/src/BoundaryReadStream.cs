@@ -99,8 +99,8 @@ namespace CloudStorage
 				// match.
 				pos = ByteArrayComparer.J(data, delimiter, pos, fillPos);
 				// The follow check applies only when the byte after the match lies inside the
-				// array; a match touching the array end is accepted unchecked.
-				if (checkFollow && (pos != -1) && ((data.Length) > (pos + delimiter.Length)))
+				// filled data; a match touching the end of the filled data is accepted unchecked.
+				if (checkFollow && (pos != -1) && (fillPos > (pos + delimiter.Length)))
 				{
 					byte next = data[pos + delimiter.Length];
 					// Accepted followers are '-', CR, LF, space and tab, as after a multipart
@@ -288,7 +288,7 @@ namespace CloudStorage
 				{
 					// Refills before crossing refreshPos so a delimiter split over the refill
 					// point is still found.
-					if (readPos == refreshPos)
+					if (readPos >= refreshPos)
 					{
 						FillBuffer();
 						FindDelimiter();
