@@ -1060,6 +1060,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				v();
 				dwFlags = 0;
 				provName = GetNullTerminatedString(szName);
+				szNameLen = szName.Length - 1;
 				CryptoProviderHandle keyContInfo = new CryptoProviderHandle();
 				try {
 					keyContInfo.j(csp, provName, 0u);
@@ -1549,7 +1550,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				return;
 			}
 		}
-		customExtensions.Add(new CustomExtension(oid, value, false));
+		if (value != null && value.Length > 0)
+			customExtensions.Add(new CustomExtension(oid, value, false));
 	}
 
 	private byte[] GetExtension(string oid) {
