@@ -283,7 +283,12 @@ namespace CloudStorage {
 		}
 		async System.Threading.Tasks.Task PendingFlushStateMachine() {
 			if (this.bwb != null && this.bva != null) {
-				await this.j(this.bva, 0, this.bva.Length);
+				int written = await this.j(this.bva, 0, this.bva.Length);
+				if (written < this.bva.Length) {
+					this.bva = StringUtil2.Copy(this.bva, written, this.bva.Length - written);
+				} else {
+					this.bva = null;
+				}
 			}
 		}
 		async System.Threading.Tasks.Task AlertHandlingStateMachine(ByteReader input) {
