@@ -401,13 +401,17 @@ namespace CloudStorage
                         if (bun.iio == 2)
                             hashName = "SHA384";
                     }
-                    // 16-bit hash/signature pairs: 513 = 0x0201, 1025 = 0x0401, 1537 = 0x0601, all
-                    // with signature byte 1. Other values only log and keep the hash chosen above.
-                    if (hashCode == 513)
+                    // 16-bit hash/signature pairs: the high byte is the hash (2 = SHA1 up to 6 =
+                    // SHA512) for any signature byte. Other values only log and keep the hash chosen above.
+                    if ((hashCode >> 8) == 2)
                         hashName = "SHA1";
-                    else if (hashCode == 1025)
+                    else if ((hashCode >> 8) == 3)
+                        hashName = "SHA224";
+                    else if ((hashCode >> 8) == 4)
                         hashName = "SHA256";
-                    else if (hashCode == 1537)
+                    else if ((hashCode >> 8) == 5)
+                        hashName = "SHA384";
+                    else if ((hashCode >> 8) == 6)
                         hashName = "SHA512";
                     else
                     {
