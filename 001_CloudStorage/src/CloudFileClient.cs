@@ -2028,7 +2028,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     if (retryingPart)
     {
       rcz.Clear();
-      extraParams.Clear();
+      rda.Clear();
     }
     else base.ResetRequestState();
     base.QQ("");
