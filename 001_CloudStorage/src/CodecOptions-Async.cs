@@ -180,9 +180,15 @@ namespace CloudStorage
 						InputCount = ReadCount;
 					}
 					UpdateProgress();
-					// A group cut short by end of input is dropped without writing its bytes.
+					// A group cut short by end of input is filled with 99 so its bytes are still written.
 					if (InputCount <= 0)
-						return;
+					{
+						if (GroupFill == 0)
+							return;
+						while (GroupFill < 8)
+							Group[GroupFill++] = 99;
+						break;
+					}
 					int CurrentValue = InputBuffer[InputIndex++];
 					if (CurrentValue < Base32TableSize / 2 && Base32DecodeTable[CurrentValue + AlphabetOffset] >= 0)
 						Group[GroupFill++] = Base32DecodeTable[AlphabetOffset + CurrentValue];
@@ -220,6 +226,8 @@ namespace CloudStorage
 						Output.Write((Group[6] << 5 | (byte)Group[7]) & 255);
 						break;
 				}
+				if (InputCount <= 0)
+					return;
 			}
 		}
 
