@@ -124,10 +124,11 @@ namespace CloudStorage {
 					if (index == -1) {
 						// Keep the last 5 characters, one fewer than "begin ", so a marker split
 						// across two reads is still found.
-						text = await this.K(text.Length - 5, 5);
-						// Only the kept 5 came back, so nothing more was read and there is no
-						// header.
-						if (text.Length == 5)
+						int keep = Math.Min(text.Length, 5);
+						text = await this.K(text.Length - keep, keep);
+						// Only the kept characters came back, so nothing more was read and there
+						// is no header.
+						if (text.Length == keep)
 							throw new ApiException(1, "Protocol error.");
 					} else {
 						step = 2;
@@ -138,7 +139,11 @@ namespace CloudStorage {
 				case 2:
 					index = text.IndexOf(" ", StringComparison.Ordinal);
 					if (index == -1) {
-						step = 1;
+						// Keep all of the mode text read so far and read more after it.
+						length = text.Length;
+						text = await this.K(0, length);
+						if (text.Length == length)
+							throw new ApiException(1, "Protocol error.");
 					} else {
 						// Text up to the first space after "begin " is the file mode.
 						this.gwo = StringUtil2.Substring(text, 0, index);
