@@ -114,11 +114,25 @@ namespace CloudStorage {
 								this.ReadAwaiter = default(global::System.Runtime.CompilerServices.TaskAwaiter<int>);
 								this.State = (aa = -1);
 							}
-							// The read can return fewer bytes than asked for. The window then
-							// holds whatever stale bytes sit beyond them.
+							// The read can return fewer bytes than asked for. The rest of the
+							// window is then requested again until it is full or the input ends.
 							this.Limit = @as.GetResult();
 							this.Count = this.Limit;
 							this.Encoder.OnBytesRead();
+							while (this.Count > 0 && this.Count < this.Encoder.inputIndex) {
+								this.Encoder.inputIndex = this.Encoder.inputIndex - this.Count;
+								@as = this.Encoder.input.ReadAsync(this.Encoder.inputLine, 63 - this.Encoder.inputIndex, this.Encoder.inputIndex).GetAwaiter();
+								if (!@as.IsCompleted) {
+									this.State = (aa = 1);
+									this.ReadAwaiter = @as;
+									al = this;
+									this.Builder.AwaitUnsafeOnCompleted<global::System.Runtime.CompilerServices.TaskAwaiter<int>, CodecOptions.PendingStateMachine>(ref @as, ref al);
+									return;
+								}
+								this.Limit = @as.GetResult();
+								this.Count = this.Limit;
+								this.Encoder.OnBytesRead();
+							}
 							// One empty read only sets Flag. A second empty read, or an empty read
 							// after a second short line, ends the loop.
 							if (this.Count <= 0) {
