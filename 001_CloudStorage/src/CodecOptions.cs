@@ -324,7 +324,7 @@ namespace CloudStorage
                                 {
                                     ab--;
                                 }
-                                ah = aa.GetText() + StringUtil2.Substring(ah, 0, ab);
+                                ah = Path.GetFileName(aa.GetText() + StringUtil2.Substring(ah, 0, ab));
                                 if (fileName.EndsWith(CharsetHolder.DirectorySeparator, StringComparison.Ordinal))
                                 {
                                     fileName += ah;
@@ -405,7 +405,7 @@ namespace CloudStorage
                                 {
                                     ab--;
                                 }
-                                ah = aa.GetText() + StringUtil2.Substring(ah, 0, ab);
+                                ah = Path.GetFileName(aa.GetText() + StringUtil2.Substring(ah, 0, ab));
                                 if (fileName.EndsWith(CharsetHolder.DirectorySeparator, StringComparison.Ordinal))
                                 {
                                     fileName += ah;
