@@ -215,9 +215,10 @@ namespace CloudStorage
                     sender.pp("Sending Body", "Info");
                     // Body data is sent in chunks of up to 5 MiB. The loop takes a short read as
                     // the end of the body and sends that chunk with FIN. A body whose length is an
-                    // exact multiple of the chunk size never has FIN set here.
+                    // exact multiple of the chunk size ends with an empty DATA frame carrying FIN.
                     var chunk = new byte[5242880];
                     int length;
+                    bool finished = false;
                     while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
                             sender.pJ(StringUtil2.Vm(StringUtil2.v(8, chunk, 0, length, true)), "RequestBody");
@@ -226,7 +227,13 @@ namespace CloudStorage
                         // A full chunk is sent as it is. A short chunk is first copied down to its
                         // real length.
                         dataFrame.S(length == chunk.Length ? chunk : StringUtil2.Copy(chunk, 0, length));
-                        await SendFrameAsync(streamId, dataFrame, -1, length < chunk.Length);
+                        finished = length < chunk.Length;
+                        await SendFrameAsync(streamId, dataFrame, -1, finished);
+                    }
+                    if (!finished) {
+                        var lastFrame = new DataFrame();
+                        lastFrame.S(new byte[0]);
+                        await SendFrameAsync(streamId, lastFrame, -1, true);
                     }
                 }
                 catch (Exception ex)
@@ -580,6 +587,7 @@ namespace CloudStorage
 
         private void ReadContentLength(ObjectList2 headers)
         {
+            contentLength = -1L;
             for (int i = 0; i < headers.Count; i += 2)
             {
                 var name = (string) headers[i];
