@@ -203,7 +203,7 @@ namespace CloudStorage
 				{
 					while (this.IsConnected() && ((WriteQueueStream)this.ggq).GetQueuedBytes() > 0L)
 					{
-						await this.DisconnectAsync();
+						await ((ConnectionBase)this.bgk).a();
 					}
 					// A zero-length chunk followed by a blank line terminates an HTTP/1.1 chunked
 					// body.
