@@ -321,7 +321,7 @@ namespace CloudStorage {
                 BytesDownloaded = BytesDownloaded + count;
                 TotalBytesReceived = TotalBytesReceived + count;
                 if (ResponseMode == 1) {
-                  if (ContentLimit > 0) count = System.Math.Min(count, (int)(ContentLimit - BytesDownloaded));
+                  if (ContentLimit > 0) count = System.Math.Min(count, (int)(ContentLimit - (BytesDownloaded - count)));
                   if (count>0) ResponseSink.Write(buffer, 0, count);
                   await FireTransferAsync(1, BytesDownloaded, StringUtil2.Copy(buffer, 0, count));
                 } else if (ResponseMode == 2) {
