@@ -337,7 +337,7 @@ internal partial class HttpRequestSender : FormUploader
                 requestBody = responseStream;
                 responseStream = null;
                 // The second argument is true only when there is no body to upload.
-                await owner.fqf.U(requestBody, uploadSize == 0);
+                await owner.fqf.U(requestBody, uploadSize == 0 && !(owner.fos && owner.ggq != null));
                 // An upload also counts as pending for a chunked upload stream of unknown size,
                 // where uploadSize is zero.
                 uploadPending = uploadSize > 0 || (owner.fos && owner.ggq != null);
