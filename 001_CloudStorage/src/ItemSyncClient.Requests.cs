@@ -23,7 +23,7 @@ namespace CloudStorage
                 case 2:
                     body.Append("{\r\n");
                     body.Append("\"name\":\"");
-                    body.Append(folderName.Value());
+                    body.Append(EscapeJson(folderName.Value()));
                     body.Append("\"\r\n}");
                     SetRequestBody(textEncoder.Encode(body.Value()));
                     break;
@@ -31,9 +31,9 @@ namespace CloudStorage
                     item = FindItem(itemId.Value());
                     body.Append("{\r\n");
                     body.Append("\"Name\":\"");
-                    body.Append(item.GetName());
+                    body.Append(EscapeJson(item.GetName()));
                     body.Append("\",\r\n\"Description\":\"");
-                    body.Append(item.GetDescription());
+                    body.Append(EscapeJson(item.GetDescription()));
                     body.Append("\",\r\n\"ExpirationDate\":\"");
                     body.Append(item.GetExpirationDate());
                     body.Append("\",\r\n\"Parent\":{\r\n \"Id\":\"");
@@ -58,7 +58,7 @@ namespace CloudStorage
                     link = FindLink(linkId.Value());
                     body.Append("{\r\n");
                     body.Append("\"Title\":\"");
-                    body.Append(link.GetTitle());
+                    body.Append(EscapeJson(link.GetTitle()));
                     body.Append("\",\r\n\"ShareAccessLevel\":\"");
                     // Write is used for the access level and the download count, while the
                     // surrounding text goes through Append. Each value still ends up inside
@@ -127,7 +127,7 @@ namespace CloudStorage
                     if (fileName.Length() > 0)
                     {
                         body.Append("\"Name\":\"");
-                        body.Append(fileName.Value());
+                        body.Append(EscapeJson(fileName.Value()));
                         body.Append("\",");
                     }
                     body.Append("\r\n\"Parent\":{\r\n \"Id\":\"");
@@ -221,6 +221,7 @@ namespace CloudStorage
                 TextBuffer2 message = new TextBuffer2();
                 ((ClientBase)this).ClearError();
                 ReadResponseBody(body);
+                contentType.Assign(GetResponseContentType());
                 if (body.Length() != 0)
                 {
                     if (contentType.Contains("application/json"))
@@ -319,6 +320,19 @@ namespace CloudStorage
             {
                 output.Assign(((ClientBase)this).GetResponseText());
             }
+        }
+
+        private static string EscapeJson(string value)
+        {
+            if (value == null) return value;
+            StringBuilder sb = new StringBuilder(value.Length);
+            foreach (char c in value)
+            {
+                if (c == '"' || c == '\\') sb.Append('\\').Append(c);
+                else if (c < ' ') sb.Append("\\u").Append(((int)c).ToString("x4"));
+                else sb.Append(c);
+            }
+            return sb.ToString();
         }
     }
 }
