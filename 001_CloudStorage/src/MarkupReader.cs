@@ -1491,7 +1491,7 @@ internal sealed class MarkupReader : StringUtil {
                   }
                   state = 8;
                 } else {
-                  state = 5;
+                  state = 3;
                 }
               }
               break;
@@ -1579,6 +1579,11 @@ internal sealed class MarkupReader : StringUtil {
             bool atClose = ch == '>';
 
             if (ch == '&') {
+              if (!hasEntityValue) {
+                hasEntityValue = true;
+                entityValue.SetLength(0);
+              }
+              tokenEnd = position - 1;
               state = 15;
               entityStart = position;
               break;
