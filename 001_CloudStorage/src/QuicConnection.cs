@@ -554,9 +554,7 @@ namespace CloudStorage
 			}
 			else if (packet is RetryPacket)
 			{
-				packetNumbers = new SendManager(this);
 				RetryPacket retry = (RetryPacket)packet;
-				connectionIds.U(((LongHeaderPacket)retry).v());
 				// A Retry is honoured only while the first Initial is outstanding (state 1). After
 				// the first Retry, the state moves to 2, so any repeat is rejected.
 				if (connectionState != 1)
@@ -564,6 +562,8 @@ namespace CloudStorage
 					ReportError(1002, "Ignore duplicated RETRY packet.");
 					return;
 				}
+				packetNumbers = new SendManager(this);
+				connectionIds.U(((LongHeaderPacket)retry).v());
 				var token = retry.C();
 				var tag = retry.v();
 				var originalId = connectionIds.H();
@@ -1364,7 +1364,7 @@ namespace CloudStorage
 				if (options != null)
 				{
 					var data = packetWriter.ToArray();
-					await options.x(data, GetRemoteHost(), GetLocalPort());
+					await options.x(data, GetRemoteHost(), GetRemotePort());
 				}
 				else
 				{
@@ -1624,8 +1624,15 @@ namespace CloudStorage
 						{
 							StreamFrame2 streamFrame = (StreamFrame2)frame;
 							QuicStream stream = streams.q(streamFrame.StreamId);
-							stream.r(streamFrame);
-							ScheduleStream(stream);
+							if (stream != null)
+							{
+								stream.r(streamFrame);
+								ScheduleStream(stream);
+							}
+							else
+							{
+								LogVerbose("Discard lost Stream frame: " + streamFrame);
+							}
 						}
 						else
 						{
