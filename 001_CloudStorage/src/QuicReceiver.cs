@@ -677,7 +677,7 @@ namespace CloudStorage
 			long now = MonotonicClock.NowMilliseconds();
 			if (a)
 			{
-				if (!this.ackQueued && (this.ackTimerDeadline == 0 || this.ackTimerDeadline < now))
+				if (!this.ackQueued && (this.ackTimerDeadline == 0 || this.ackTimerDeadline > now))
 				{
 					return null;
 				}
@@ -1241,6 +1241,12 @@ namespace CloudStorage
 				l = g - n;
 				this.AckRanges[i * 2] = l;
 				this.AckRanges[i * 2 + 1] = g;
+			}
+			if (this.frameType == 3)
+			{
+				a.ReadVarInt();
+				a.ReadVarInt();
+				a.ReadVarInt();
 			}
 		}
 
