@@ -1537,14 +1537,14 @@ requestBody.Append("],\r\n");
 }
 }
 requestBody.Append("\"Subject\":\"");
-requestBody.Append(emailSubject.ToText());
+requestBody.Append(EscapeJson(emailSubject.ToText()));
 requestBody.Append("\",\r\n\"Body\":\"");
-requestBody.Append(emailBody.ToText());
+requestBody.Append(EscapeJson(emailBody.ToText()));
 requestBody.Append("\",\r\n");
 }
 if(((StringUtil)this).LengthOf(link.GetTitle())!=0){
 requestBody.Append("\"Title\":\"");
-requestBody.Append(link.GetTitle());
+requestBody.Append(EscapeJson(link.GetTitle()));
 requestBody.Append("\",\r\n");
 }
 if(((StringUtil)this).LengthOf(link.GetExpirationDate())!=0){
@@ -1576,6 +1576,23 @@ requestBody.Append("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\
 requestBody.Append("\"MaxDownloads\":\"");
 requestBody.AppendNumber(link.GetMaxDownloads());
 requestBody.Append("\"\r\n}");
+}
+private static string EscapeJson(string value){
+if(value==null)return"";
+System.Text.StringBuilder sb=new System.Text.StringBuilder(value.Length);
+foreach(char c in value){
+switch(c){
+case '"':sb.Append("\\\"");break;
+case '\\':sb.Append("\\\\");break;
+case '\n':sb.Append("\\n");break;
+case '\r':sb.Append("\\r");break;
+case '\t':sb.Append("\\t");break;
+default:
+if(c<0x20)sb.Append("\\u").Append(((int)c).ToString("x4"));else sb.Append(c);
+break;
+}
+}
+return sb.ToString();
 }
 private void BuildPermissionJson(TextBuffer body,SharePermission permission,bool useDraftIds){
 body.Clear();
