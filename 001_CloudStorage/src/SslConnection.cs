@@ -425,7 +425,7 @@ namespace CloudStorage {
                         // params1 selects what is passed to sX for each chunk: 2 passes a copy of
                         // the plaintext chunk, 3 passes null, and any other value calls nothing.
                         if (params1 == 2) {
-                            byte[] _tester = new byte[l];
+                            byte[] _tester = new byte[_nextchunk];
                             Array.Copy(sz, _StartI, _tester, 0, _nextchunk);
                             my_storage.sX(_tester);
                         } else if (params1 == 3) {
@@ -661,10 +661,11 @@ namespace CloudStorage {
                                 }
                             }
                             bool check_ca_file = false;
-                            // When the system chain check fails, the chain is tried again against
-                            // the configured CA file. The leaf is the first PEM block, and the
+                            // When the system chain check fails for an untrusted root, the chain is
+                            // tried again against the configured CA file, with the host name and
+                            // revocation still checked. The leaf is the first PEM block, and the
                             // remaining blocks are the intermediates.
-                            if (_Retcode != 0) {
+                            if (_Retcode == unchecked((int) 0x800B0109) || _Retcode == unchecked((int) 0x800B010A)) {
                                 check_ca_file = !ByteArrayHelper.pR(ca_file);
                             }
                             if (check_ca_file) {
@@ -680,8 +681,13 @@ namespace CloudStorage {
                                 uint err_chain1 = CertHelper.n(leaf_cert, ca_list,
                                         ca_file, "", 0, "", "", dummyS1,
                                         dummyS2,
-                                        0);
-                                if (err_chain1 == 0) {
+                                        cert_options.v());
+                                bool name_ok = !client_mode1 ||
+                                    (schannel_checkmode & NO_SERVERNAME_FLAG) != 0 ||
+                                    ByteArrayHelper.pR(local_host_name) ||
+                                    NameMatcher.M(leaf_cert.GetSubjectName(), local_host_name) ||
+                                    NameMatcher.a(leaf_cert.GetSubjectAltNamesDecoded(), local_host_name);
+                                if (err_chain1 == 0 && name_ok) {
                                     event_target.FireSSLStatus(
                                         "Verified certificate chain with trusted CA certificates successfully");
                                     _Retcode = 0;
