@@ -516,6 +516,7 @@ namespace CloudStorage {
               if(this.query.IsQuery()) {
                 result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
               } else {
+                ((TransferBase)this.session).FragmentBufferSize = this.query.GetInt();
                 result = "";
               }
             } else if(this.query.Matches("UploadTempFile")) {
