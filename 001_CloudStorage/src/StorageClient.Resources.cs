@@ -134,7 +134,7 @@ namespace CloudStorage
             await WriteValuePropertyAsync("expires_at", expiresAt, 2);
 
             // Attach the value to the JSON...
-            await WriteBoolPropertyAsync("is_download_prevented", !preventDownload);
+            await WriteBoolPropertyAsync("is_download_prevented", preventDownload);
 
             await jsonWriter.WriteEndObjectAsync();
             await jsonWriter.WriteEndObjectAsync();
