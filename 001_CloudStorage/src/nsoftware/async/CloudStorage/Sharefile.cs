@@ -287,6 +287,7 @@ namespace nsoftware.@async.CloudStorage {
 			// in flight.
 			lock (syncObj) {
 				bool finished = false;
+				Exception handlerError = null;
 				// Post queues the handler on the target context and returns at once, so completion
 				// is tracked through this flag, which is set in finally so a throwing handler
 				// still ends the wait below.
@@ -298,6 +299,9 @@ namespace nsoftware.@async.CloudStorage {
 						// own.
 						onEventDelegate.DynamicInvoke(new object[] { this, onEventArgs });
 					}
+					catch (Exception ex) {
+						handlerError = ex;
+					}
 					finally {
 						finished = true;
 					}
@@ -307,6 +311,9 @@ namespace nsoftware.@async.CloudStorage {
 				// that is itself waiting on this component, this loop never ends.
 				while (!finished) {
 					CollectionUtil.n(syncObj, 10);
+				}
+				if (handlerError != null) {
+					throw handlerError;
 				}
 			}
 		}
