@@ -304,7 +304,7 @@ namespace Certificates {
                     nameChars[0] = '\0';
                     bool matched;
                     fixed (char* namePtr = nameChars) {
-                        string name = CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, 2000) != 0 ? new string(namePtr) : "";
+                        string name = CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, nameChars.Length) != 0 ? new string(namePtr) : "";
                         matched = IsSubjectMatch(subject, name) || IsSubjectMatch(NormalizeDistinguishedName(subject), NormalizeDistinguishedName(name));
                     }
                     if (matched) break;
@@ -358,7 +358,7 @@ namespace Certificates {
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* candidate;
                 previous = null;
-                while ((candidate = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while (wanted != null && (candidate = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     // Lengths are compared first so the byte loop only runs on equal-sized
                     // encodings and never reads past either buffer.
                     if ((*wanted).cbCertEncoded == (*candidate).cbCertEncoded) {
@@ -534,10 +534,14 @@ namespace Certificates {
             while ((context = CertApi.w(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
                 int size = 512;
                 nint provider = IntPtr.Zero;
-                // For each certificate with key-provider info, the provider context is acquired
-                // with an added flag taken from that info. The acquired handle is not kept.
-                if (CertApi.l(context, 2, &info, ref size)) {
-                    nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.b), new string(info.w), info.da, info.v | 16u);
+                byte[] infoBuffer = new byte[size];
+                fixed (byte* infoData = infoBuffer) {
+                    // For each certificate with key-provider info, the provider context is acquired
+                    // with an added flag taken from that info. The acquired handle is not kept.
+                    if (CertApi.l(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
+                        info = *(CryptKeyProvInfo*) infoData;
+                        nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.b), new string(info.w), info.da, info.v | 16u);
+                    }
                 }
                 CertApi.S(context);
             }
@@ -1098,6 +1102,7 @@ namespace Certificates {
                 if (status != 0u) {
                     throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not delete key: " + ErrorText.A((int) status));
                 }
+                key = IntPtr.Zero;
             }
             finally {
                 if (key != IntPtr.Zero) nsoftware.Sys.Internal.Public.WinSSL.NCryptFreeObject(key);
