@@ -107,7 +107,7 @@ Namespace AICloud
         Public Shared Function GetDataPool(token As String) As String
             Try
                 Dim api_url As String = Configuration.ConfigurationSettings.AppSettings.Item("GlyntAPIUrl")
-                api_url += "/data-pools"
+                api_url += "data-pools"
                 Dim client As New RestClient(api_url)
                 Dim request As New RestRequest(Method.GET)
                 request.AddHeader("cache-control", "no-cache")
@@ -154,7 +154,7 @@ Namespace AICloud
                 Dim label As String = "DK " & Date.Now.Ticks.ToString
                 ' UploadDocument sends Md5Str as the content-md5 header, so pass the same value to
                 ' both calls.
-                request.AddParameter("undefined", "{" & vbLf & vbTab & """label"": """ & label & """," & vbLf & vbTab & """content_type"": """ & ContentType & """," & vbLf & vbTab & """tags"":[""dk""]," & vbLf & vbTab & """content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
+                request.AddParameter("application/json", "{" & vbLf & vbTab & """label"": """ & label & """," & vbLf & vbTab & """content_type"": """ & ContentType & """," & vbLf & vbTab & """tags"":[""dk""]," & vbLf & vbTab & """content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
                 Dim response As IRestResponse = client.Execute(request)
                 Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
                 If Not IsNothing(result) Then
@@ -393,7 +393,7 @@ Namespace AICloud
                 Dim strResponseJson = response.Content
                 Return strResponseJson
             Catch ex As Exception
-                Return False
+                Return ""
             End Try
         End Function
     End Class
