@@ -92,7 +92,7 @@ Friend Class FileItems
 	Default ReadOnly Property Item(ByVal IndexKey As Object) As FileItem
 		Get
 			On Error GoTo NoItems
-			If IndexKey = "" Then
+			If TypeOf IndexKey Is String AndAlso CStr(IndexKey) = "" Then
 				Item = Nothing
 			Else
 				Item = CType(mCol.Item(IndexKey), FileItem)
@@ -142,7 +142,7 @@ NoItems:
 ErrorCheck: 
 		
 		If Err.Number = 457 Then
-			Call WriteLog("FileItems.Add", "Warning, the file " & filename & " has already been added")
+			Call WriteLog("FileItems.Add: Warning, the file " & filename & " has already been added")
 		End If
 		' Errors other than 457 are cleared without a log entry.
 		Err.Clear()
