@@ -21,6 +21,7 @@ Partial Public Class frmWatchFolder
     ''' </summary>
     <Obsolete>
     Private Function ProcessWorkflows(ByVal guid As String, ByVal filename As String, ByVal strdestfile As String, ByVal inDocType As String, ByVal wfDataSet As DataSet) As Boolean
+        Dim gpImage As GdPicture14.GdPicturePDF = Nothing
         Try
             ' A missing or empty workflow set counts as success, and the file is neither opened
             ' nor saved.
@@ -48,7 +49,6 @@ Partial Public Class frmWatchFolder
             Dim strAllSplitStarts As String = ""
             Dim nextinfraction As Integer = 0
             Dim strFoundInfractions As String = ""
-            Dim gpImage As GdPicture14.GdPicturePDF
             Dim gpStat As GdPicture14.GdPictureStatus
 
             gpImage = New GdPicture14.GdPicturePDF()
@@ -73,9 +73,8 @@ Partial Public Class frmWatchFolder
                 strRegex = thisRow("TaskParams")
                 rtbLogging.Text &= "  -Processing Workflow rule: " & strTaskName & vbCrLf
                 ' Taken before this rule's hits are added to lvInfractions. Hit idy is then read
-                ' back from row nextinfraction + idy - 1, and the value is clamped to 0 when the
-                ' list is empty.
-                nextinfraction = lvInfractions.Items.Count - 1
+                ' back from row nextinfraction + idy - 1, and the value is never below 0.
+                nextinfraction = lvInfractions.Items.Count
                 If nextinfraction < 0 Then nextinfraction = 0
 
                 ' "redactaudit" contains both "redact" and "audit", so the Contains checks below
@@ -175,6 +174,7 @@ missingword:
 
             Return True
         Catch ex As Exception
+            If gpImage IsNot Nothing Then gpImage.CloseDocument()
             Return False
         End Try
     End Function
@@ -238,9 +238,8 @@ missingword:
             ' throws, the DB status and exception record are not written and False is returned.
             System.IO.File.Move(InFile, InFile & ".rejected")
             WriteLog("MoveFile: Error moving the file " & InFile, 1)
-            mvarExceptionCount += 1
             ' Overwrites the increment above, so the Rejects tile shows mvarExceptionCount, which
-            ' rises by 2 per rejected file.
+            ' rises by 1 per rejected file.
             batchexceptions = mvarExceptionCount
             ' Page counts of zero or less are stored as 0.
             If IntPageCount > 0 Then
@@ -289,8 +288,8 @@ missingword:
         Dim arrAllProcesses() As Process = Process.GetProcesses
         For pidx As Integer = 0 To arrAllProcesses.GetUpperBound(0)
             curProcess = arrAllProcesses(pidx)
-            If curProcess.HasExited = False Then
-                Try
+            Try
+                If curProcess.HasExited = False Then
                     ' Reading Modules can throw for processes this one cannot inspect; those are
                     ' skipped.
                     Dim mods As ProcessModuleCollection = curProcess.Modules
@@ -301,9 +300,9 @@ missingword:
                             Exit For
                         End If
                     Next
-                Catch ex As Exception
-                End Try
-            End If
+                End If
+            Catch ex As Exception
+            End Try
 
         Next
         Return arrProcesses
@@ -408,9 +407,9 @@ missingword:
             strSQL = "SELECT  ID, FileName, ProfileName, WorkFlow,  LastStep, ExtractedText, ExtractedBarcodes, CreatedDate, PagesProcessedCount  from DocsProcessed where Status like 'Complete%' "
             If (Not DateInputWatch.IsEmpty) Then
                 ' Access needs #date# literals and other databases use quoted strings.
-                ' ToShortDateString follows the current culture's format.
+                ' Access literals are written year-month-day; ToShortDateString follows the current culture's format.
                 If IRSession.AuditDBType.ToLower = "access" Then
-                    strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     strSQL &= " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -436,7 +435,7 @@ missingword:
             '----------------  is there a split?
             If IRSession.AuditDBType.ToLower = "access" Then
                 strSQL = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate from DocsProcessed where Status='Split' "
-                If (Not DateInputWatch.IsEmpty) Then strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                If (Not DateInputWatch.IsEmpty) Then strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
                 strSQL = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate from DocsProcessed where Status='Split' "
                 If (Not DateInputWatch.IsEmpty) Then strSQL &= " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
@@ -453,7 +452,7 @@ missingword:
             TabItemDetails.Visible = True
 
         Catch ex As Exception
-
+            WriteLog("   mtProcessed_Click Exception " & ex.Message, 1)
         End Try
 
 
@@ -470,7 +469,7 @@ missingword:
         Dim strSQL As String
         sTabControlWatching.SelectedTab = tabAudit
         Dim ds As New DataSet()
-        strSQL = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate  from DocsProcessed where Status='Pending' or Status='Releasing' "
+        strSQL = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate  from DocsProcessed where (Status='Pending' or Status='Releasing') "
         If (Not DateInputWatch.IsEmpty) Then
             If IRSession.AuditDBType.ToLower = "access" Then
                 strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
@@ -609,7 +608,9 @@ missingword:
         strSQL = "SELECT ID, ProfileName, SourceFile, LastStep, Description, CreatedDate FROM DocsProcessed WHERE STATUS='QC' "
         If (Not DateInputWatch.IsEmpty) Then
             If IRSession.AuditDBType.ToLower = "access" Then
+                strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
+                strSQL &= " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
         End If
         ds = ModDB.getDataSet(strSQL, strPrivacyAuditConn, IRSession.AuditDBType)
