@@ -320,17 +320,17 @@ Module ModCCP
         Dim i As Integer
         Dim m As Integer, n As Integer
         Dim OutFile As String
+        Dim tempgdPDF As New GdPicturePDF
+        Dim outPDF2 As New GdPicturePDF
         Try
             Dim j As Integer
             Dim status As GdPictureStatus
-            Dim tempgdPDF As New GdPicturePDF
             Dim outPDF As GdPicturePDF
             Dim PDFSubject As String = ""
             Dim gdImageID As Integer
             Dim delString As String
             Dim pageCount As Integer
             Dim outText As String
-            Dim outPDF2 As New GdPicturePDF
             Dim tmpPageStart As String = ""
             Dim tmpPageEnd As String = ""
             Dim splitStart As Integer
@@ -447,6 +447,7 @@ Module ModCCP
                         End If
                     End If
                 Next
+                myDocs(b + 1).splitName = OutFile
                 PDFSettings.PDFEncrypt = PDFSettings.PDFEncrypt
                 ' Any restriction, encryption or linearization goes through the secured SaveToFile
                 ' overload; otherwise the plain overload is used.
@@ -538,6 +539,9 @@ Module ModCCP
             ' already written.
             WriteLog("gdSavetPDF " & Err.Description, 1)
             Return 0
+        Finally
+            tempgdPDF.Dispose()
+            outPDF2.Dispose()
         End Try
 
     End Function
@@ -598,7 +602,7 @@ Module ModCCP
                     ' indexed from 0.
                     strcode = gdthumbs.GetItemTag(j - 1)
                     strsegmentcode = GetDataKey2(strcode, 4)
-                    If strsegmentcode.Contains("redacted") And blnisOCRPage Then
+                    If strsegmentcode.Contains("redacted") Then
                         gdtiffID = inGDPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
                         outPDF2.AddImageFromGdPictureImage(gdtiffID, PdfAdvancedImageCompression.PdfAdvancedImageCompressionNone)
                     Else
@@ -908,8 +912,6 @@ Module ModCCP
             pageLeft = sleft / selectedPageWidth * gdpic.GetWidth(gdImage)
             pageHeight = sheight / selectedPageheight * gdpic.GetHeight(gdImage)
             pageWidth = swidth / selectedPageWidth * gdpic.GetWidth(gdImage)
-            pageLeft = 1100
-            pageWidth = 450
             imgrampInst.OCRThickenCharacters = False
             imgrampInst.OCRRemUnderlines = False
             imgrampInst.OCRRemoveGridLines = True
@@ -1225,10 +1227,10 @@ Module ModCCP
             replaceCount += 1
         End If
 
-        ' Both arrays hold eleven entries, 0 to 10. A twelfth barcode or field raises an index
-        ' error, which jumps to errorhandle and makes the whole result "".
-        Dim localAtBarCode(10) As String
-        Dim localAtZone(10) As String
+        ' Both arrays hold sixteen entries, 0 to 15, matching the copy limit below; later
+        ' barcodes or fields are ignored.
+        Dim localAtBarCode(15) As String
+        Dim localAtZone(15) As String
         For charCount = 0 To UBound((localAtBarCode))
             localAtBarCode(charCount) = ""
         Next
@@ -1239,6 +1241,7 @@ Module ModCCP
         'Barcode
         If Trim(inBarcode) <> "" Then
             BarCodes = Split(inBarcode, "|")
+            numBarcodes = (UBound(BarCodes) + 1).ToString
             For charCount = 0 To UBound(BarCodes)
                 localAtBarCode(charCount) = BarCodes(charCount)
                 If charCount >= 15 Then
@@ -1256,8 +1259,6 @@ Module ModCCP
                 End If
             Next
         End If
-        numBarcodes = (charCount + 1).ToString
-
         tmpInString = Replace(tmpInString, "%NumBarcodes", numBarcodes, , , CompareMethod.Text)
 
         tmpInString = Replace(tmpInString, "[Barcode1]", localAtBarCode(0), , , CompareMethod.Text)
@@ -1284,6 +1285,7 @@ Module ModCCP
         tmpInString = Replace(tmpInString, "%bar9", localAtBarCode(8), , , CompareMethod.Text)
 
 
+        tmpInString = Replace(tmpInString, "%Barcode10", localAtBarCode(9), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%Barcode1", localAtBarCode(0), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%Barcode2", localAtBarCode(1), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%Barcode3", localAtBarCode(2), , , CompareMethod.Text)
@@ -1293,7 +1295,6 @@ Module ModCCP
         tmpInString = Replace(tmpInString, "%Barcode7", localAtBarCode(6), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%Barcode8", localAtBarCode(7), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%Barcode9", localAtBarCode(8), , , CompareMethod.Text)
-        tmpInString = Replace(tmpInString, "%Barcode10", localAtBarCode(9), , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%AllBarcodes", inBarcode, , , CompareMethod.Text)
         tmpInString = Replace(tmpInString, "%AllBars", inBarcode, , , CompareMethod.Text)
 
@@ -1795,6 +1796,7 @@ errorhandle2:
                 outStringVal = Replace(outStringVal, "%numbarcodes", i.ToString, , , CompareMethod.Text)
             End If
 
+            outStringVal = Replace(outStringVal, "%barcode10", FileNameArray(10), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%barcode1", FileNameArray(1), , , CompareMethod.Text)
 
             outStringVal = Replace(outStringVal, "%Barcode2", FileNameArray(2), , , CompareMethod.Text)
@@ -1805,8 +1807,8 @@ errorhandle2:
             outStringVal = Replace(outStringVal, "%Barcode7", FileNameArray(7), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Barcode8", FileNameArray(8), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Barcode9", FileNameArray(9), , , CompareMethod.Text)
-            outStringVal = Replace(outStringVal, "%barcode10", FileNameArray(10), , , CompareMethod.Text)
 
+            outStringVal = Replace(outStringVal, "%bar10", FileNameArray(10), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Bar1", FileNameArray(1), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Bar2", FileNameArray(2), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Bar3", FileNameArray(3), , , CompareMethod.Text)
@@ -1816,7 +1818,6 @@ errorhandle2:
             outStringVal = Replace(outStringVal, "%Bar7", FileNameArray(7), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Bar9", FileNameArray(9), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "%Bar8", FileNameArray(8), , , CompareMethod.Text)
-            outStringVal = Replace(outStringVal, "%bar10", FileNameArray(10), , , CompareMethod.Text)
 
             outStringVal = Replace(outStringVal, "[barcode1]", FileNameArray(1), , , CompareMethod.Text)
             outStringVal = Replace(outStringVal, "[Barcode2]", FileNameArray(2), , , CompareMethod.Text)
@@ -1904,8 +1905,8 @@ errorhandle:
 
     End Function
     ''' <summary>
-    ''' Fills Patterns from index 0 with each match and returns the count, so Patterns must have
-    ''' room for every match. An invalid pattern shows a message box and returns 0.
+    ''' Fills Patterns from index 0 with each match, growing it when needed, and returns the count.
+    ''' An invalid pattern shows a message box and returns 0.
     ''' </summary>
     Private Function GetRegexHits(ByVal inSearch As String, ByVal myRegex As String, ByRef Patterns() As String, ByVal RemoveWord As String) As Integer
         Dim mypattern As String
@@ -1924,6 +1925,7 @@ errorhandle:
 
                 End If
                 Dim dupExists As Boolean = False
+                If mycount > UBound(Patterns) Then ReDim Preserve Patterns(mycount)
                 Patterns(mycount) = mypattern
                 mycount += 1
             Next
@@ -1969,12 +1971,13 @@ errorhandle:
     ''' False and logs on any failure.
     ''' </summary>
     Public Function SendgridMail(Sendcount As Integer, blnEnableSSL As Boolean, sendto As String, body As String, subject As String, strEmailFrom As String, strCC As String) As Boolean
+        Dim myMessage As New System.Net.Mail.MailMessage
+        Dim smtp As System.Net.Mail.SmtpClient = Nothing
         Try
             Dim tmpPath As String
             Dim mypdfPath As String
             tmpPath = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
             Dim mmArray() As String
-            Dim myMessage As New System.Net.Mail.MailMessage
 
             If CurrentUser.EmailAddress = "" Then
                 strEmailFrom = "info@sender.example"
@@ -2011,16 +2014,16 @@ errorhandle:
             For Z As Integer = 1 To Sendcount
                 myMessage.Attachments.Add(New System.Net.Mail.Attachment(myDocs(Z).splitName))
             Next
-            Dim smtp As New System.Net.Mail.SmtpClient
+            smtp = New System.Net.Mail.SmtpClient
             smtp.UseDefaultCredentials = False
 
             smtp.Credentials = New System.Net.NetworkCredential("<SENDGRID_USER>", "<SENDGRID_PASSWORD>")
 
             smtp.Port = 587
             smtp.Host = "smtp.sendgrid.com"
-            smtp.EnableSsl = True
+            smtp.EnableSsl = False
             If blnEnableSSL Then
-                smtp.EnableSsl = False
+                smtp.EnableSsl = True
             End If
             smtp.Send(myMessage)
 
@@ -2032,6 +2035,9 @@ errorhandle:
             Dim msgboxstring As String = "Email Send failed: " & ex.Message
             Return False
 
+        Finally
+            myMessage.Dispose()
+            If smtp IsNot Nothing Then smtp.Dispose()
         End Try
     End Function
     ''' <summary>
