@@ -278,7 +278,7 @@ Partial Public Class clsWorkerThread
                         ' A barcode is kept only when its length lies within the document type's
                         ' MinLength and MaxLength and its quality score reaches
                         ' Confidencethreshold.
-                        If BarList(x).Length >= DocTypePropsArray(_ThreadId).MinLength And BarList(x).Length <= DocTypePropsArray(_ThreadId).MaxLength And barConfidence(x) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
+                        If BarList(x).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or BarList(x).Length <= DocTypePropsArray(_ThreadId).MaxLength) And barConfidence(x) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
                             Dim foundRegex As Boolean = False
 
                             If DocTypePropsArray(_ThreadId).SplitIfContains = True And DocTypePropsArray(_ThreadId).RegexPattern <> "" Then
@@ -421,7 +421,7 @@ Partial Public Class clsWorkerThread
                                         ' The padded page 2 values come first, followed by the
                                         ' cover page's values.
                                         Me.threadPages(i).Barcodes = mvarBarcodeResult & threadPages(1).Barcodes
-                                        Me.threadPages(i).Confidence = mvarConfidence & threadPages(1).Confidence
+                                        Me.threadPages(i).Confidence = threadPages(i).Confidence & threadPages(1).Confidence
                                         threadPages(i).BarcodeType = threadPages(i).BarcodeType & mvarBCType
                                         threadPages(i).BarcodePositions = threadPages(i).BarcodePositions & mvarBarcodePosition
                                         ' Removes the trailing "|" left by the padding loop.
@@ -482,11 +482,10 @@ Partial Public Class clsWorkerThread
             Select Case Path.GetExtension(inFile).ToLower
 
                 Case ".tif", ".tiff", ".jpg", ".jpeg"
-                    ' All previously loaded GdPicture images are released before loading, so
+                    ' The previously loaded image of this instance is released before loading, so
                     ' m_CurrentImage refers to this file afterwards and stays loaded after the
                     ' method returns.
                     GDImaging.ReleaseGdPictureImage(m_CurrentImage)
-                    GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
                     m_CurrentImage = 0
                     m_CurrentImage = GDImaging.CreateGdPictureImageFromFile(inFile)
                     ' Nothing compared with an Integer is 0, so an image id of 0 returns a page
