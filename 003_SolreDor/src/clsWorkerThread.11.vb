@@ -140,6 +140,7 @@ Partial Public Class clsWorkerThread
                 MsgBox("Error loading redaction page")
                 ' False converts to 0 here, so a failed clone reads to the caller as a page with
                 ' no hits.
+                TestPDF.CloseDocument()
                 Return False
             End If
             eClone = TestPDF.SaveToFile(strPDFCloneName)
@@ -150,6 +151,7 @@ Partial Public Class clsWorkerThread
                 ' hits.
                 eClone = TestPDF.SaveToFile(strPDFCloneName)
                 If eClone <> GdPictureStatus.OK Then
+                    TestPDF.CloseDocument()
                     Return False
 
                 End If
@@ -208,6 +210,8 @@ Partial Public Class clsWorkerThread
                 TestPDF.CloseDocument()
                 Return replacetotal
             Catch ex As Exception
+                TestPDF.CloseDocument()
+                NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
 
@@ -238,7 +242,7 @@ Partial Public Class clsWorkerThread
                     lintRegexHitCount += GetRegexHits(lstrSearchtext, intype, inpattern, MyListView, lintPageCount)
                 Next
             Else
-                lintRegexHitCount = GetRegexHits(lstrSearchtext, intype, inpattern, MyListView, 1)
+                lintRegexHitCount = GetRegexHits(lstrSearchtext, intype, inpattern, MyListView, inPage)
             End If
             Return lintRegexHitCount
         Catch ex As Exception
@@ -256,7 +260,7 @@ Partial Public Class clsWorkerThread
             Dim currentpatterntext As String = inSearchtext
             Dim main As Regex
             Dim matchvar As Match
-            main = New Regex(myRegex)
+            main = New Regex(myRegex, OPTIONS)
             matchvar = main.Match(currentpatterntext)
             If matchvar.Success Then
                 Console.WriteLine(matchvar.Value)
@@ -329,6 +333,7 @@ Partial Public Class clsWorkerThread
             document.Save(strNewPDF, New PdfSaveOptions())
 
         Catch ex As Exception
+            NotifyError("    replaceredactionpatterns: " & ex.Message)
         End Try
     End Sub
     Public Sub PDFImageAddRedactRegion(ByVal inPDF As GdPicture14.GdPicturePDF, ByVal inMask As String, ByVal inType As String, ByVal inPage As Integer, ByVal leftCoordinate As Single, ByVal topCoordinate As Single, regionWidth As Single, regionheight As Single)
@@ -355,8 +360,6 @@ Partial Public Class clsWorkerThread
                 CurrentColor = Color.Black
                 inPDF.SetFillColor(CurrentColor)
                 inPDF.AddRedactionRegion(leftCoordinate, topCoordinate, regionWidth, regionheight, 0, 0, 0)
-
-                inPDF.AddSquareAnnotation(leftCoordinate, topCoordinate, regionWidth * 0.8, regionheight * 0.8, "test", "test", 2, GdPicture14.PdfAnnotationBorderStyle.PdfAnnotationBorderStyleSolid, 0, 0, 10, 0, 0, 0)
                 inPDF.ApplyRedaction()
             ElseIf inMask.ToLower.Contains("white") Then
                 CurrentColor = Color.White
@@ -372,6 +375,7 @@ Partial Public Class clsWorkerThread
             End If
 
         Catch ex As Exception
+            NotifyError("    PDFImageAddRedactRegion: " & ex.Message)
         End Try
     End Sub
     Public Function OCRNicom(ByVal inFile As String, OutputFilePath As String) As Boolean
@@ -406,6 +410,7 @@ Partial Public Class clsWorkerThread
                 WriteThreadLog("Img_OCR" & result.ToString, 1)
             End If
             result = mnuOCR.res
+            mnuOCR.Dispose()
             If result > &H70000000 Then
                 WriteThreadLog("Svr_SaveToFile" & result.ToString, 1)
                 NsOCR.Img_Unload(ImgObj)
@@ -444,6 +449,7 @@ Partial Public Class clsWorkerThread
             End If
             Return True
         Catch ex As Exception
+            NsOCR.Img_Unload(ImgObj)
             DBAddException("NicomOSR", "OCRProcessing", "InitializeNicomSoft", ex.Message)
             Return False
         End Try
