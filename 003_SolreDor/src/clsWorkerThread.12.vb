@@ -181,8 +181,8 @@ Partial Public Class clsWorkerThread
             inGDPicture.OcrPages("*", 1, "eng", App_Path() & "ocr", "", IRSession.RenderDPI)
             Dim endTime As Date = Date.Now
             Dim elapsed As TimeSpan = endTime - startTime
-            ' Minutes is only the 0–59 part, so a run of 65 min 10 s reads "5 minutes, 10 secs".
-            NotifyStatus("   OCRing completed in " & elapsed.Minutes.ToString & " minutes, " & elapsed.Seconds.ToString & " secs")
+            ' Whole minutes include the hours, so a run of 65 min 10 s reads "65 minutes, 10 secs".
+            NotifyStatus("   OCRing completed in " & Math.Floor(elapsed.TotalMinutes).ToString & " minutes, " & elapsed.Seconds.ToString & " secs")
             Return True
         Catch ex As Exception
             strException = ex.Message
@@ -251,7 +251,7 @@ Partial Public Class clsWorkerThread
         _gdPictureOcr(_ThreadId).EnablePreprocessing = False
         ' Clear languages list and add new selected languages
         _gdPictureOcr(_ThreadId).ResetSelectedDictionaries()
-        _gdPictureOcr(_ThreadId).AddLanguage(OCRLanguage.LanguageEnglish)
+        SetTessLanguages()
         _gdPictureOcr(_ThreadId).OCRMode = OCRMode.AdvancedOCRMode
         _gdPictureOcr(_ThreadId).CharacterSet = ocrChars
 
@@ -279,7 +279,7 @@ Partial Public Class clsWorkerThread
 
         ' Enum.Parse throws if the name is not an OCRLanguage member. The second slot of the
         ' two-element array keeps the enum's zero value.
-        tessLanguages(0) = System.Enum.Parse(GetType(GdPicture14.OCRLanguage), "English")
+        tessLanguages(0) = System.Enum.Parse(GetType(GdPicture14.OCRLanguage), "LanguageEnglish")
         Return tessLanguages
     End Function
 
