@@ -60,7 +60,7 @@ Partial Public Class clsWorkerThread
                 MiningProps(_ThreadId).SplitCount += 1
             End If
             If InStr(GetThreadOutputString, "%utctime", vbTextCompare) > 0 Then
-                Dim tmString As String = Format(Now(), "HH:mm:ss")
+                Dim tmString As String = Format(DateTime.UtcNow, "HH:mm:ss")
                 GetThreadOutputString = Replace(GetThreadOutputString, "%utctime", tmString,,, vbTextCompare)
                 replacecount += 1
             End If
@@ -107,10 +107,11 @@ Partial Public Class clsWorkerThread
 
             If Trim(inBarcode) <> "" Then
                 Dim Splitbar() = Split(inBarcode, "|") ' Allow 10 barcodes
-                For i = 0 To UBound(Splitbar)
+                For i = 0 To Math.Min(UBound(Splitbar), UBound(barcodeArray))
                     barcodeArray(i) = Splitbar(i)
                     If i >= 15 Then Exit For
                 Next i
+                NumBarcodes = (UBound(Splitbar) + 1).ToString
             End If
             ' replace %last with the last barcode
             If InStr(GetThreadOutputString, "%last", vbTextCompare) > 0 Then
@@ -126,12 +127,11 @@ Partial Public Class clsWorkerThread
             'Now get field variables and put into array
             If Trim(inFields) <> "" Then
                 Dim Splitfield() = Split(inFields, "|")
-                For i = 0 To UBound(Splitfield)
+                For i = 0 To Math.Min(UBound(Splitfield), UBound(fieldArray))
                     fieldArray(i) = Splitfield(i)
                     If i >= 15 Then Exit For
                 Next i
             End If
-            NumBarcodes = (i + 1).ToString
 
             'replace any barcode references with barcode from array
             GetThreadOutputString = Replace(GetThreadOutputString, "%NumBarcodes", NumBarcodes,,, vbTextCompare)
@@ -160,6 +160,7 @@ Partial Public Class clsWorkerThread
             GetThreadOutputString = Replace(GetThreadOutputString, "%bar8", barcodeArray(7),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%bar9", barcodeArray(8),,, vbTextCompare)
 
+            GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode10", barcodeArray(9),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode1", barcodeArray(0),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode2", barcodeArray(1),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode3", barcodeArray(2),,, vbTextCompare)
@@ -169,7 +170,6 @@ Partial Public Class clsWorkerThread
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode7", barcodeArray(6),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode8", barcodeArray(7),,, vbTextCompare)
             GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode9", barcodeArray(8),,, vbTextCompare)
-            GetThreadOutputString = Replace(GetThreadOutputString, "%Barcode10", barcodeArray(9),,, vbTextCompare)
 
             ' This inserts the raw pipe-delimited barcode input unchanged, separators included.
             GetThreadOutputString = Replace(GetThreadOutputString, "%AllBarcodes", inBarcode,,, vbTextCompare) ' this is the original field passed in
@@ -249,9 +249,11 @@ Partial Public Class clsWorkerThread
         Return Result
     End Function
     Function sendGmail(ByVal sendfile As String, ByVal txtemailTo As String, ByVal txtemailSubject As String, ByVal txtbody As String) As Boolean
+        Dim msg As MailMessage = Nothing
+        Dim smtp As SmtpClient = Nothing
         Try
-            Dim msg As New MailMessage()
-            Dim smtp As New SmtpClient("smtp.gmail.com")
+            msg = New MailMessage()
+            smtp = New SmtpClient("smtp.gmail.com")
             msg.From = New MailAddress("info@syrevio.com")
             msg.To.Add(txtemailTo)
             msg.Subject = txtemailSubject
@@ -269,13 +271,18 @@ Partial Public Class clsWorkerThread
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If smtp IsNot Nothing Then smtp.Dispose()
+            If msg IsNot Nothing Then msg.Dispose()
         End Try
     End Function
     Public Function SendgridMail(ByVal sendfile As String, ByVal blnEnableSSL As Boolean, ByVal sendto As String, ByVal subject As String, ByVal body As String, ByVal strEmailFrom As String, ByVal strCC As String) As Boolean
+        Dim _message As System.Net.Mail.MailMessage = Nothing
+        Dim SmtpClient As System.Net.Mail.SmtpClient = Nothing
         Try
             Dim strAppPath As String
             strAppPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles)
-            Dim _message As New System.Net.Mail.MailMessage()
+            _message = New System.Net.Mail.MailMessage()
 
             If CurrentUser.EmailAddress = "" Then
 
@@ -317,7 +324,7 @@ Partial Public Class clsWorkerThread
             att2 = New System.Net.Mail.Attachment(App_Path() + "\syreviodatasheet.pdf")
             _message.Attachments.Add(att2)
 
-            Dim SmtpClient As New System.Net.Mail.SmtpClient()
+            SmtpClient = New System.Net.Mail.SmtpClient()
 
             SmtpClient.UseDefaultCredentials = False
             SmtpClient.Credentials = New System.Net.NetworkCredential("apikey", "YOUR_SENDGRID_API_KEY")
@@ -325,7 +332,7 @@ Partial Public Class clsWorkerThread
             SmtpClient.Port = 587 ' sendgrid uses 587.
             SmtpClient.Host = "smtp.sendgrid.com"
             SmtpClient.EnableSsl = True
-            If blnEnableSSL Then
+            If Not blnEnableSSL Then
                 SmtpClient.EnableSsl = False
             End If
             SmtpClient.Send(_message)
@@ -337,6 +344,9 @@ Partial Public Class clsWorkerThread
             Dim outMessage = "Email Send to " + sendto + " failed: " & ex.Message
             NotifyStatus("    " + outMessage)
             Return False
+        Finally
+            If SmtpClient IsNot Nothing Then SmtpClient.Dispose()
+            If _message IsNot Nothing Then _message.Dispose()
         End Try
     End Function
     ''' <summary>
