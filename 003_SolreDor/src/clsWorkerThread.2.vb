@@ -137,6 +137,7 @@ Partial Public Class clsWorkerThread
 
                     ' Each case creates a new instance just like the declaration above. A
                     ' _ThreadId outside 1 to 4 keeps the instance from that declaration.
+                    If _ThreadId >= 1 AndAlso _ThreadId <= 4 Then threadPDF.Dispose()
                     Select Case _ThreadId
                         Case 1
                             Dim thread1 As New GdPicturePDF
@@ -174,6 +175,7 @@ Partial Public Class clsWorkerThread
                             NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
                             inf.LastSteps &= "PDF2TIF,"
                             PageCount = ConvertPDF2TIF(threadPDF, inf, False, pb, bl, DocumentType, strErr)
+                            inf.PageCount = PageCount
 
 
                             If PageCount = 0 Then
@@ -272,6 +274,9 @@ Partial Public Class clsWorkerThread
 
                     ' ProcessCount above zero makes the next pass report "ReProcessing".
                     inf.ProcessCount += 1
+                    threadPDF.CloseDocument()
+                    threadPDF.Dispose()
+                    imaging.Dispose()
 #End Region
 
                     'File is a PDF/Docx and has been rendered to TIFS on local resources 
@@ -517,10 +522,14 @@ TextMiner:
 
                                     If MiningProps(_ThreadId).SplitFiles Then
 
-                                        SplitandRelease(inf, CurrentUser.EmailAddress)
-                                        BarcodeHits += PageCount
-                                        DeleteSourceFile(inf)
-                                        inf.Success = True
+                                        If SplitandRelease(inf, CurrentUser.EmailAddress) Then
+                                            BarcodeHits += PageCount
+                                            DeleteSourceFile(inf)
+                                            inf.Success = True
+                                        Else
+                                            NotifyStatus("   File Rejected" & ":" & "" & strMsgboxTemp)
+                                            QAFile(inf.GUIID, inf.sourcefile, strMsgboxTemp, BarcodeHits)
+                                        End If
                                     ElseIf DocTypePropsArray(_ThreadId).SplitEveryN Then
 
                                         If SplitEveryN(inf, CurrentUser.EmailAddress) Then
@@ -602,7 +611,7 @@ TextMiner:
                                 ReleaseFile(inf, inf.sourcefile, ReleaseResults, "", "", 1)
                                 inf.Success = True
                                 DeleteSourceFile(inf)
-                            ElseIf Not inf.Success Then
+                            ElseIf Not inf.Success And Not MiningProps(_ThreadId).TextMining And Not MiningProps(_ThreadId).BarcodeMining Then
                                 ReleaseFile(inf, inf.PDFFile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
 
                                 inf.Success = True
