@@ -190,15 +190,14 @@ Partial Public Class clsWorkerThread
             gdimage.ReleaseGdPictureImage(gdPDFImage)
 
             gdimage.Dispose()
-            ' A failed save is only reported through NotifyError. The function returns False only
-            ' when an exception is thrown.
+            ' A failed save is reported through NotifyError, and the function then returns False.
             If gdStatus <> GdPicture14.GdPictureStatus.OK Then
                 NotifyError("gdSavetoPDF" & gdStatus.ToString())
             End If
 
             gdpdfout.CloseDocument()
             gdpdfout.Dispose()
-            Return True
+            Return gdStatus = GdPicture14.GdPictureStatus.OK
 
         Catch ex As Exception
             Return False
@@ -517,10 +516,11 @@ Partial Public Class clsWorkerThread
                     Return False
                 Else
 
-                    ' strArr holds the split from the last page in the loop, which is page 1 only
-                    ' when SplitFiles is off. Accepted lists end in "|", so its Length is usually
-                    ' one more than the number of barcodes kept.
-                    If DocTypePropsArray(_ThreadId).FindMultiple And (DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > strArr.Length) Then
+                    ' The count check splits page 1's accepted list. strArr, used below, holds the
+                    ' split from the last page in the loop, which is page 1 only when SplitFiles is
+                    ' off. Accepted lists end in "|", so a split Length is usually one more than the
+                    ' number of barcodes kept.
+                    If DocTypePropsArray(_ThreadId).FindMultiple And (DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Split(threadPages(1).Barcodes, "|").Length) Then
                         strMessage = "Not enough Barcodes were found on Page 1"
                         Return False
                     End If
@@ -704,7 +704,7 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             ' Any copy or move failure skips the remaining steps, leaves infile in place, and
             ' returns False.
-            DBAddException(strGUID, "ReleaseRejected", RejectFile, ex.Message)
+            DBAddException(strGUID, "ReleaseRejected", "RejectFile", ex.Message)
             Return False
         End Try
 
@@ -736,11 +736,10 @@ Partial Public Class clsWorkerThread
                 Dim status As GdPictureStatus
                 status = converter.LoadFromFile(inFile, GdPicture14.DocumentFormat.DocumentFormatDOCX)
 
-                ' True means the DOCX loaded and SaveAsPDF returned without throwing. The save
-                ' status is not part of the result.
+                ' True means the DOCX loaded and SaveAsPDF reported OK.
                 If status = GdPictureStatus.OK Then
                     status = converter.SaveAsPDF(outpdf, GdPicture14.PdfConformance.PDF)
-                    Return True
+                    Return status = GdPictureStatus.OK
                 Else
                     Return False
                 End If
@@ -787,21 +786,24 @@ Partial Public Class clsWorkerThread
             ' Multipage images go through the multipage TIFF path, and single pages are saved
             ' directly.
             If PageCount > 1 Then
-                gdimage.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStatus = gdimage.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             Else
-                gdimage.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStatus = gdimage.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             End If
 
             gdimage.ReleaseGdPictureImage(imageID)
 
-            ' The result reflects the status of the last GdPicture call, which is the release.
-            If gdimage.GetStat = GdPictureStatus.OK Then Return True
+            ' The result reflects the status of the PDF creation call.
+            If gdStatus = GdPictureStatus.OK Then Return True
             Return False
 
         Catch ex As Exception
 
             NotifyError("ConvertImage2PDF" & ex.ToString)
+            If gdimage IsNot Nothing AndAlso imageID <> 0 Then gdimage.ReleaseGdPictureImage(imageID)
             Return False
+        Finally
+            If gdimage IsNot Nothing Then gdimage.Dispose()
         End Try
 
     End Function
