@@ -20,7 +20,7 @@ Partial Public Class clsWorkerThread
                 docfile = inDocItem.PDFFile
             End If
             If docfile <> "" Then
-                Dim _gdPicture As GdPictureImaging = New GdPictureImaging()
+                Using _gdPicture As GdPictureImaging = New GdPictureImaging()
                 Dim pdfpath As String = inDocItem.ImageFile
                 Dim ImageId As Integer
                 Dim pdfpageNumber As Integer
@@ -64,7 +64,7 @@ Partial Public Class clsWorkerThread
                             ' DoEvents lets the form repaint progress between pages.
                             Application.DoEvents()
                             If _extractimages Then
-                                If oGdPDF.GetEmbeddedFileCount > 1 Then NotifyStatus("Warning: More than 1 image found on page " & pdfpageNumber.ToString)
+                                If oGdPDF.GetPageImageCount > 1 Then NotifyStatus("Warning: More than 1 image found on page " & pdfpageNumber.ToString)
                                 ' With image extraction on, image 1 of the page is taken as stored
                                 ' instead of rendering at RenderDPI.
                                 ImageId = oGdPDF.ExtractPageImage(1)
@@ -140,6 +140,7 @@ Partial Public Class clsWorkerThread
                                     totalpixels = _gdPicture.CountColor(ImageId, Color.Black)
                                 End If
                                 If totalpixels <= 0 Then totalpixels = 1
+                                If blankpixels <= 0 Then blankpixels = 1
                                 ' Share of white pixels left after subtracting black ones,
                                 ' relative to white. Example: 980,000 white and 20,000 black give
                                 ' (980,000 - 20,000) / 980,000 ≈ 0.98; more ink drives it lower.
@@ -204,6 +205,7 @@ Partial Public Class clsWorkerThread
                     NotifyStatus("   Can't open PDF file: " & docfile & vbCrLf & " " & oGdPDF.GetStat.ToString)
                     Return 0
                 End If
+                End Using
             Else
                 NotifyStatus("   No File available to convert.")
             End If
@@ -305,6 +307,7 @@ Partial Public Class clsWorkerThread
                                     totalpixels = _gdPicture.CountColor(ImageId, Color.Black)
                                 End If
                                 If totalpixels <= 0 Then totalpixels = 1
+                                If blankpixels <= 0 Then blankpixels = 1
                                 blankPagePercent = (blankpixels - totalpixels) / blankpixels
                                 threadPages(pdfpageNumber).BlankRatio = blankPagePercent
                             Else
@@ -332,11 +335,11 @@ Partial Public Class clsWorkerThread
                     _gdPicture.ReleaseGdPictureImage(whiteImage) ' Release white image memory.
                     _gdPicture.ReleaseGdPictureImage(AllImageId) ' Release page image memory.
                     _gdPicture.ReleaseGdPictureImage(SourceImageId)
-                    inDocItem.ImageFile = pdfpath
                     If pagesprocessed <> pagecount Then
                         NotifyError("   ***Error: PDF Rendering page count " & pagesprocessed.ToString & " does not match inbound page count " & pagecount.ToString)
                         pdfpath = ""
                     End If
+                    inDocItem.ImageFile = pdfpath
                 Else
                     NotifyStatus("   Can't open TIF file: " & sourcefile & vbCrLf & " " & _gdPicture.GetStat.ToString)
                     Return 0
@@ -553,7 +556,6 @@ Partial Public Class clsWorkerThread
                                         Else
                                             errorstring = "No barcodes found on page " & startpos.ToString & " when expected every " & pagecount.ToString & " pages."
                                         End If
-                                        errorstring = "No barcode on page " & startpos.ToString & " when expecting every " & pagecount.ToString & " pages."
                                         RejectFile(inDocument, outfilename, rejectfilename, errorstring)
                                         NotifyStatus("   " & errorstring)
                                     End If
@@ -582,8 +584,7 @@ Partial Public Class clsWorkerThread
                                         End If
                                     End If
                                 End If
-                            End If
-                            If MiningProps(_ThreadId).TextMining Then
+                            ElseIf MiningProps(_ThreadId).TextMining Then
                                 rest = SaveDocSPlits(inDocument, startpos, startpos + pagecount - 1, False)
                                 If rest = True Then
                                     System.Threading.Thread.Sleep(300)
@@ -596,6 +597,7 @@ Partial Public Class clsWorkerThread
                             End If
                             System.Threading.Thread.Sleep(300)
                         End If
+                    End If
                         ' The current page opens a new group, and its zone becomes the common
                         ' value compared against the pages that follow.
                         pagecount = 1
@@ -604,7 +606,6 @@ Partial Public Class clsWorkerThread
                         barresults = threadPages(docrow).RegexFields
                         regexmined = True
                         CommonRegex = zone
-                    End If
                 End If
             Next
             ' The last group is still open after the loop and is saved here, from startpos to the
