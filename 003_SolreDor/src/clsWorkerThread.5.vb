@@ -102,7 +102,7 @@ Partial Public Class clsWorkerThread
                     FoundBarcodes = threadPages(ep).Barcodes
                 End If
                 Dim barcodecount As Integer = 0
-                Dim FoundBarcodesBits() As String = zoneOCR.Split("|")
+                Dim FoundBarcodesBits() As String = FoundBarcodes.Split("|")
                 barcodecount = FoundBarcodesBits.Length
                 ' The loop reaches page 1 only when no separator page is removed. A failure here
                 ' returns False before any split is saved.
@@ -231,9 +231,6 @@ Partial Public Class clsWorkerThread
             NotifyProgress("SaveDoc" & vbCrLf & " at page:" & startpage.ToString)
             Application.DoEvents()
 
-            pagesPDF.SetAuthor(CurrentUser.UserName)
-            pagesPDF.SetTitle(PDFTitle)
-            pagesPDF.SetProducer("LanmeRix LLC")
             Application.DoEvents()
             ' PDF/A-1a conformance is fixed when the document is created, before any page is
             ' cloned.
@@ -242,6 +239,9 @@ Partial Public Class clsWorkerThread
             Else
                 pagesPDF.NewPDF()
             End If
+            pagesPDF.SetAuthor(CurrentUser.UserName)
+            pagesPDF.SetTitle(PDFTitle)
+            pagesPDF.SetProducer("LanmeRix LLC")
 
             If _PDFMono = True Then
                 Imaging1.LoadFromFile(inThreadDoc.MonoPDF, False)
@@ -416,7 +416,7 @@ Partial Public Class clsWorkerThread
             blnRejectFile = False
             ' CInt throws on a non-numeric confidence. That lands in the Catch, so the split is
             ' neither released nor queued and the call returns False.
-            If Not threadPages(startpage).Confidence = "" Then
+            If Not threadPages(pPagenum).Confidence = "" Then
                 Dim confidences As Integer = CInt(GetDataKey(threadPages(pPagenum).Confidence, 0, "|"))
 
                 Dim confidencePercent As Integer = confidences
@@ -454,7 +454,7 @@ Partial Public Class clsWorkerThread
                     If IRSession.RejectToSource = True Then
                         fileStatus = MiningProps(_ThreadId).SourceFolder & "\" & Path.GetFileNameWithoutExtension(outputPDFDocument) & Path.GetExtension(outputPDFDocument) & ".rejected"
                     End If
-                    DBAddDocumentProcessed(fileStatus, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newGUID1, inThreadDoc.GUIID, endpage - startpage, "", "PDFImage", "Split And Saved", "qc")
+                    DBAddDocumentProcessed(fileStatus, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newGUID1, inThreadDoc.GUIID, (endpage - startpage) + 1, "", "PDFImage", "Split And Saved", "qc")
                     If MiningProps(_ThreadId).TextMining = True Then
                         dbUpdateDocumentOCRMining(newGUID1, threadPages(pPagenum).RegexResults, threadPages(pPagenum).Confidence, MiningProps(_ThreadId).FileRenameString, "")
                     Else
