@@ -79,6 +79,7 @@ Partial Public Class clsWorkerThread
                     TempDest = System.IO.Path.GetDirectoryName(TempDest)
                     If System.IO.Directory.Exists(TempDest) = False Then
                         ModDB.dbUpdateDocumentStatus(suid, "Rejected", "The Destination directory does not exist.", 0)
+                        Return False
                     End If
                     folderStr = folderStr.Replace("%qrfolder", TempDest)
                     If folderStr.ToLower.Contains("%barpath") Then
@@ -136,9 +137,12 @@ Partial Public Class clsWorkerThread
                 End If
             End If
             If ThreadFileInUse(infile) Then
+                Thread.Sleep(500)
                 If ThreadFileInUse(infile) Then
                     ModuleStartUp.mvarExceptionCount += 1
                     ModDB.DBAddException(suid, "FileInUse", "Open File", "File Is In use by another process")
+                    ModDB.dbUpdateDocumentStatus(suid, "Rejected", "File Is In use by another process", 0)
+                    Return False
                 Else
                     MoveFile(infile, outDestPath)
                 End If
@@ -334,8 +338,8 @@ Partial Public Class clsWorkerThread
                 End If
                 inTextMined = Path.GetFileName(outpath) & "|" & inTextMined
                 If inBarcodes <> "" Then inTextMined &= inBarcodes
-                Dim appendCSVPath As Boolean = False
-                If ModuleStartUp.DocTypePropsArray(_ThreadId).RemoveCSVHeader = False Then
+                Dim appendCSVPath As Boolean = objWriter.BaseStream.Length > 0
+                If ModuleStartUp.DocTypePropsArray(_ThreadId).RemoveCSVHeader = False And appendCSVPath = False Then
                     objWriter.WriteLine(strHeader)
                 End If
 
@@ -364,18 +368,27 @@ Partial Public Class clsWorkerThread
                 Dim iCounter As Integer
                 Dim xMiner As Integer
 
-                Dim objwriteXML As StreamWriter = File.CreateText(xmlPath)
-                objwriteXML.WriteLine("<?xml version=""1.0"" ?>")
-                objwriteXML.WriteLine("<Index>")
+                Dim priorXML As String = ""
+                If ModuleStartUp.DocTypePropsArray(_ThreadId).SaveCSVFrequency <> 0 AndAlso File.Exists(xmlPath) Then
+                    priorXML = File.ReadAllText(xmlPath).Replace("</Index>", "").TrimEnd()
+                End If
+
+                Using objwriteXML As StreamWriter = File.CreateText(xmlPath)
+                If priorXML = "" Then
+                    objwriteXML.WriteLine("<?xml version=""1.0"" ?>")
+                    objwriteXML.WriteLine("<Index>")
+                Else
+                    objwriteXML.WriteLine(priorXML)
+                End If
                 xMiner = 0
 
-                For iCounter = 1 To numArrayItems
+                For iCounter = 0 To Math.Min(numArrayItems, strIndex.Length) - 1
                     strXML = "<index" & CStr(xMiner + 1)
                     If Not IsNothing(strIndex(iCounter)) Then
                         If strIndex(iCounter).ToLower = "filepath" Then
                             strvalues(iCounter) = outpath
                         End If
-                        strXML = strXML & " name=""" & strIndex(iCounter) & """" & ">" & strvalues(iCounter)
+                        strXML = strXML & " name=""" & System.Security.SecurityElement.Escape(strIndex(iCounter)) & """" & ">" & System.Security.SecurityElement.Escape(strvalues(iCounter))
                         strXML = strXML & "</index" & CStr(xMiner + 1) & ">"
                         objwriteXML.WriteLine(strXML)
                         xMiner = xMiner + 1
@@ -383,10 +396,11 @@ Partial Public Class clsWorkerThread
                 Next
                 objwriteXML.WriteLine("</Index>")
                 objwriteXML.Close()
+                End Using
             End If
 
         Catch ex As Exception
-
+            NotifyError("    Index data export failed: " & ex.Message)
         End Try
     End Sub
 
@@ -395,7 +409,7 @@ Partial Public Class clsWorkerThread
 
         Try
             Dim suid As String = Indoc.GUIID
-            Dim pageCount, gpImage, newPathID As Integer
+            Dim pageCount, gpImage, newPathID, firstPageID As Integer
             Dim resizeSuccess As GdPictureStatus = GdPictureStatus.OK
             Dim newPath As String = Path.GetFileNameWithoutExtension(Indoc.ImageFile)
             WriteThreadLog("SavePDFtoMonoTIF: Color:" & _PDFColor.ToString & " grey:" & _PDFGreyscale.ToString & " mono:" & _PDFGreyscale.ToString, 2)
@@ -419,6 +433,7 @@ Partial Public Class clsWorkerThread
                 End If
                 If pgStage = 1 Then
                     newPathID = _gdPictureImaging(_ThreadId).TiffCreateMultiPageFromGdPictureImage(clonedImageID)
+                    firstPageID = clonedImageID
                 Else
                     _gdPictureImaging(_ThreadId).TiffAppendPageFromGdPictureImage(newPathID, clonedImageID)
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(clonedImageID)
@@ -433,6 +448,7 @@ Partial Public Class clsWorkerThread
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(gpImage)
             _gdPictureImaging(_ThreadId).PdfCreateFromMultipageTIFF(newPathID, newPDFPath, False, "ImageRamp", "LanmeRix LLC", "", "", "")
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(newPathID)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(firstPageID)
 
             Indoc.MonoFile = newPath
             Indoc.MonoPDF = newPDFPath
