@@ -33,11 +33,11 @@ Partial Public Class clsWorkerThread
     End Function
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
 
+        Dim imgx As New GdPictureImaging
+        Dim pdfx As New GdPicturePDF
         Try
 
 
-            Dim imgx As New GdPictureImaging
-            Dim pdfx As New GdPicturePDF
 
             Dim imgID As Integer
             Dim pgcnt As Integer
@@ -52,11 +52,11 @@ Partial Public Class clsWorkerThread
                 ' The page is rendered to an image and saved at RenderDPI; the recognized page is
                 ' rebuilt from that image, so this DPI sets its resolution.
                 imgID = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
-                imgx.SaveAsTIFF(imgID, ModCCP.Temp_Path & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
+                imgx.SaveAsTIFF(imgID, ModCCP.Temp_Path & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 imgx.ReleaseGdPictureImage(imgID)
                 ' A page whose recognition fails keeps its original content.
-                If OCRNicom(Temp_Path & "\ocrClip.tif", ModCCP.Temp_Path & "\ocrpage.pdf") = True Then
-                    pdfx.LoadFromFile(Temp_Path & "\ocrpage.pdf", True)
+                If OCRNicom(Temp_Path & "\ocrClip" & _ThreadId & ".tif", ModCCP.Temp_Path & "\ocrpage" & _ThreadId & ".pdf") = True Then
+                    pdfx.LoadFromFile(Temp_Path & "\ocrpage" & _ThreadId & ".pdf", True)
                     ' ClonePage appends the recognized page at the end; swapping it into cPage and
                     ' deleting the last page leaves the original page gone and the page count
                     ' unchanged, so the loop bound stays valid.
@@ -64,7 +64,6 @@ Partial Public Class clsWorkerThread
                     inPDF.SwapPages(cPage, inPDF.GetPageCount)
                     inPDF.DeletePage(inPDF.GetPageCount)
                     pdfx.CloseDocument()
-                    imgx.ReleaseGdPictureImage(imgID)
 
                 End If
 
@@ -75,6 +74,10 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
+        Finally
+            pdfx.CloseDocument()
+            pdfx.Dispose()
+            imgx.Dispose()
         End Try
     End Function
 #Region "OCRNicom"
