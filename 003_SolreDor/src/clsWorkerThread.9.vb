@@ -36,9 +36,9 @@ Partial Public Class clsWorkerThread
             ' Inword matches the first word of every line, since every string starts with "".
             If Inword.Contains(" ") = False Then
                 wordexists = True
-                cnt = 1
+                cnt = 0
             End If
-            ' Inputs with more than 4000 regex words are averaged as if they had one word.
+            ' Each branch below counts the qualities it adds up, starting from 0.
             If cnt > 4000 Then cnt = 1
             Dim minWordQuality As Integer = 99
             Dim x As Integer
@@ -63,12 +63,14 @@ Partial Public Class clsWorkerThread
                             qual = IROCR(_ThreadId).Blk_getWordQual(inBlock, x, y)
                             If qual < minWordQuality Then minWordQuality = qual
                             wordQual += qual
+                            cnt = cnt + 1
                             Exit For
                         End If
                     Next
                 Next
             Else
                 Dim j, wordCount As Integer
+                cnt = 0
                 For x = 0 To linecnt - 1
                     IROCR(_ThreadId).Blk_getLineText(inBlock, x, LineStr)
                     wordCount = IROCR(_ThreadId).Blk_GetWordCnt(inBlock, x)
@@ -80,13 +82,12 @@ Partial Public Class clsWorkerThread
                     Next
                 Next
             End If
-            ' In the single-word branch the divisor stays 1, so the result is the sum of one match
-            ' per line. Two lines with a match at 60 each give 120. In the other branch the
-            ' divisor is the regex word count of Inword plus every OCR word. For Inword "a b" and
-            ' word qualities 90, 80, 70 that is 240 / 5 = 48. CInt rounds half to even.
+            ' The divisor is the number of qualities added up: matching lines in the single-word
+            ' branch, every OCR word in the other. For word qualities 90, 80, 70 that is
+            ' 240 / 3 = 80. With nothing counted the result is 0. CInt rounds half to even.
+            If cnt = 0 Then cnt = 1
             wordQual = CInt(wordQual / CDbl(cnt))
-            ' Sums above 101 come back as 0, so several matching lines can turn a good score into
-            ' 0.
+            ' Averages above 101 come back as 0.
             If wordQual > 101 Then wordQual = 0
             Return wordQual
         Catch ex As Exception
@@ -138,6 +139,8 @@ Partial Public Class clsWorkerThread
     ''' Callers receive the Boolean results converted to the text "True" or "False".
     ''' </summary>
     Private Function StoreOCRZoneFiles(ByVal inFile As String, ByVal pagecount As Integer, ByRef inFields() As structTextMining) As String
+        Dim srcLoaded As Boolean = False
+        Dim zoneLoaded As Boolean = False
         Try
 
             Dim strLastPage As String = ""
@@ -166,6 +169,7 @@ Partial Public Class clsWorkerThread
             aTop = MiningProps(_ThreadId).AnchorTop
 
             ThreadImage(_ThreadId) = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(inFile)
+            srcLoaded = True
             ' Without SplitFiles only the first page is cut, whatever pagecount says.
             If MiningProps(_ThreadId).SplitFiles = False Then pagecount = 1
             For PageNum = 1 To pagecount
@@ -177,14 +181,16 @@ Partial Public Class clsWorkerThread
                     If Not strZoneLocation.Length > 0 Then
                         Continue For
                     End If
-                    ' PageNum is passed by reference. A sixth page field in the zone string
-                    ' overwrites it ("last" gives 99), which changes the page selected below and
-                    ' the loop counter itself. The Single bounds come back as whole numbers.
-                    GetZoneLocations(inFields(j).zoneLocation, oLeft, oTop, oRight, oBottom, PageNum, aLeft, aTop)
+                    ' A sixth page field in the zone string sets zonePage ("last" gives 99, taken
+                    ' as the image's last page), which changes the page selected below but not
+                    ' the loop counter. The Single bounds come back as whole numbers.
+                    Dim zonePage As Integer = PageNum
+                    GetZoneLocations(inFields(j).zoneLocation, oLeft, oTop, oRight, oBottom, zonePage, aLeft, aTop)
+                    If zonePage = 99 Then zonePage = _gdPictureImaging(_ThreadId).GetPageCount(ThreadImage(_ThreadId))
 
                     arr = Split(strZoneLocation, ":", , CompareMethod.Binary)
 
-                    _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), PageNum)
+                    _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), zonePage)
                     Dim imgWidth As Double = _gdPictureImaging(_ThreadId).GetWidth(ThreadImage(_ThreadId))
                     Dim imgHeight As Double = _gdPictureImaging(_ThreadId).GetHeight(ThreadImage(_ThreadId))
 
@@ -197,6 +203,7 @@ Partial Public Class clsWorkerThread
                     ' GetZoneLocations fills the third and fourth values with the zone's width and
                     ' height, so the clone is taken as left, top, width, height.
                     ImageID(_ThreadId) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ThreadImage(_ThreadId), CInt(oLeft), CInt(oTop), CInt(oRight), CInt(oBottom))
+                    zoneLoaded = True
                     Dim GP_status As GdPictureStatus = GdPictureStatus.OK
 
                     ' For thread 0, page 2, zone 3 this gives Thread0\Page2Zone3.tif under
@@ -205,6 +212,7 @@ Partial Public Class clsWorkerThread
                     _gdPictureImaging(_ThreadId).SaveAsTIFF(ImageID(_ThreadId), Temp_Path() & "\" & OutFileName, TiffCompression.TiffCompressionCCITT4)
                     _gdPictureImaging(_ThreadId).TiffCloseMultiPageFile(ImageID(_ThreadId))
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+                    zoneLoaded = False
 
                     z = 0 'Reset Zone Location
                 Next
@@ -212,15 +220,19 @@ Partial Public Class clsWorkerThread
             Next
             ' The source image is released once, after all pages and zones.
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
+            srcLoaded = False
             Return True
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   StoreOCRZoneFiles:" & st.GetFrame(0).GetFileLineNumber().ToString & ex.Message)
+            If zoneLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+            If srcLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
             Return False
         End Try
     End Function
 
     Private Function ReadPDFTextMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As structTextMining, ByRef strOCRConfidence As String) As Boolean
+        Dim Pdf As New GdPicturePDF
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
             Dim zoneLeft(_ThreadId), zoneTop(_ThreadId), zoneWidth(_ThreadId), zoneHeight(_ThreadId) As Integer
@@ -232,7 +244,6 @@ Partial Public Class clsWorkerThread
             Dim PageNum As Integer
 
 
-            Dim Pdf As New GdPicturePDF
             Dim PDFStatus As GdPictureStatus
             Dim strAllowedChars As String = ""
 
@@ -288,7 +299,7 @@ Partial Public Class clsWorkerThread
                     w1 = zoneWidth(_ThreadId) * pdfScaleX
                     h1 = zoneHeight(_ThreadId) * pdfScaleY
 
-                    Pdf.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitUndefined)
+                    Pdf.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
 
                     pgTextPDF = Pdf.GetPageTextArea(x1, y1, w1, h1)
 
@@ -303,6 +314,7 @@ Partial Public Class clsWorkerThread
                 Next
                 NotifyStatus("   Page " & PageNum.ToString & ":" & threadPages(PageNum).RegexResults & ",(" & threadPages(PageNum).Confidence & ")")
             Next
+            GDImaging.ReleaseGdPictureImage(imgID)
             Pdf.CloseDocument()
             Pdf.Dispose()
 
@@ -310,6 +322,8 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   ReadPDFTextMiningZones:" & st.GetFrame(0).GetFileLineNumber().ToString & ex.Message)
+            Pdf.CloseDocument()
+            Pdf.Dispose()
             Return False
         End Try
     End Function
@@ -376,7 +390,7 @@ Partial Public Class clsWorkerThread
     ''' left -5 with anchor 3 gives -2, then 0.
     ''' </summary>
     Private Sub GetZoneLocations(ByVal zonestring As String, ByRef zoneLeft As Integer, ByRef zoneTop As Integer, ByRef zonewidth As Integer, ByRef zoneheight As Integer, ByRef zonePage As Integer, ByVal aLeft As Integer, ByVal aTop As Integer)
-        ' Parse errors are swallowed, and outputs already assigned keep their new values.
+        ' Parse errors are passed on to the caller, and outputs already assigned keep their new values.
         Try
             Dim arr As String() = Split(zonestring, ":", , CompareMethod.Binary)
             zoneLeft = CDbl(Trim(arr(1)))
@@ -404,6 +418,7 @@ Partial Public Class clsWorkerThread
             If zoneLeft < 0 Then zoneLeft = 0
             If zoneTop < 0 Then zoneTop = 0
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 End Class
