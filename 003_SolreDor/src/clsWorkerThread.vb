@@ -170,15 +170,16 @@ Partial Public Class clsWorkerThread
 
 
         Catch ex As Exception
+            WriteThreadLog("CollectFiles: " & IO.Path.Combine(inpath, relpath) & " - " & ex.Message, 1)
             Return 0
         End Try
     End Function
 
     Public Shared Function CollectDITCFiles() As Integer
+        Dim fileCount As Integer
         Try
             Dim batchItem As New BatchItems
 
-            Dim fileCount As Integer
             fileCount = 0
             Dim workDataSet As New DataSet
 
@@ -383,7 +384,8 @@ Partial Public Class clsWorkerThread
             Return fileCount
 
         Catch ex As Exception
-            Return 0
+            WriteThreadLog("CollectDITCFiles: " & ex.Message, 1)
+            Return fileCount
         End Try
 
     End Function
@@ -460,7 +462,7 @@ Partial Public Class clsWorkerThread
             Next
 
 
-            Return I '  Success
+            Return fileCount '  Success
 
         Catch ex As Exception
             Return 0
