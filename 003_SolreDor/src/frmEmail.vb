@@ -32,6 +32,10 @@ Public Class frmEmail
     Private Sub btnSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSend.Click
         Try
             'save pdf to tempdir
+            If chkEncrypt.Checked AndAlso (txtOwner1.Text <> txtOwner2.Text OrElse (txtUser1.Visible AndAlso txtUser1.Text <> txtUser2.Text)) Then
+                MsgBox("The password and its confirmation do not match.")
+                Exit Sub
+            End If
             ModCCP.PDFSettings.PDFDisallowCutCopy = chkDisableCopy.Checked
             ModCCP.PDFSettings.PDFDisallowPrint = chkDisablePrint.Checked
             ModCCP.PDFSettings.PDFDisallowModify = chkDisableModify.Checked
@@ -121,6 +125,8 @@ Public Class frmEmail
 
         Catch ex As Exception
             Me.Cursor = Cursors.Default
+            DesktopAlert.Show("Email Send failed: " & ex.Message, ChrW(&HF005).ToString, False, Nothing, CType(1, eDesktopAlertColor) _
+            , CType(2, eAlertPosition), 7, _RunningAlertId, AddressOf AlertClicked)
 
         End Try
 
@@ -194,7 +200,15 @@ Public Class frmEmail
                 oneOutlookMailItem.Subject = IRSession.ProductName & " Email Attachment"
             End If
 
-            oneOutlookMailItem.HTMLBody += txtEmailBOdy.Text
+            Dim bodyHtml As String = System.Net.WebUtility.HtmlEncode(txtEmailBOdy.Text).Replace(vbCrLf, "<br>").Replace(vbLf, "<br>")
+            Dim existingHtml As String = If(oneOutlookMailItem.HTMLBody, "")
+            Dim bodyStart As Integer = existingHtml.IndexOf("<body", StringComparison.OrdinalIgnoreCase)
+            If bodyStart >= 0 Then bodyStart = existingHtml.IndexOf(">", bodyStart)
+            If bodyStart >= 0 Then
+                oneOutlookMailItem.HTMLBody = existingHtml.Insert(bodyStart + 1, bodyHtml)
+            Else
+                oneOutlookMailItem.HTMLBody = existingHtml & bodyHtml
+            End If
 
             oneOutlookMailItem.Display(True)
             Return True
@@ -213,7 +227,7 @@ Public Class frmEmail
     ''' </summary>
     Public Function sendGmail() As Boolean
         Try
-            Dim e As Net.Mail.MailMessage = New Net.Mail.MailMessage
+            Using e As Net.Mail.MailMessage = New Net.Mail.MailMessage
             Dim SmtpServer As New Net.Mail.SmtpClient("smtp.gmail.com")
             e.From = New Net.Mail.MailAddress(txtemailTo.Text)
             e.To.Add(txtemailTo.Text)
@@ -233,6 +247,7 @@ Public Class frmEmail
             SmtpServer.Send(e)
             MessageBox.Show("mail Send")
             Return True
+            End Using
         Catch ex As Exception
             Return False
         End Try
