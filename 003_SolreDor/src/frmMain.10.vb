@@ -20,8 +20,8 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Writes one CSV row and one XML file for a document. Any exception is swallowed, so the
-    ''' caller never learns that a write failed.
+    ''' Writes one CSV row and one XML file for a document. Any exception is logged and not
+    ''' rethrown, so the caller never learns that a write failed.
     ''' </summary>
     Private Sub ExportCSVXMLData(inTextMined As String, inBarcodes As String, outpath As String)
         Try
@@ -72,9 +72,9 @@ Partial Public Class frmMain
                     inTextMined &= inBarcodes
                 End If
                 Dim removeheader As Boolean = False
-                ' Unless RemoveCSVHeader is set, the header is written on every call, including
-                ' when appending.
-                If Not DocTypeProps.RemoveCSVHeader Then
+                ' Unless RemoveCSVHeader is set, the header is written only while the file is
+                ' still empty.
+                If Not DocTypeProps.RemoveCSVHeader AndAlso csvFile.BaseStream.Length = 0 Then
                     csvFile.WriteLine(CSV_Str)
                 End If
                 csvFile.WriteLine(Replace(inTextMined, "'", Chr(34)))
@@ -104,13 +104,13 @@ Partial Public Class frmMain
                 Dim XMLstrout As String = ""
                 ' CreateText overwrites, so a daily or batch XML file holds only the latest
                 ' document.
-                Dim xmlOut As StreamWriter = System.IO.File.CreateText(strXMLOut)
+                Using xmlOut As StreamWriter = System.IO.File.CreateText(strXMLOut)
                 xmlOut.WriteLine("<?xml version=""1.0"" ?>")
                 xmlOut.WriteLine("<Index>")
                 Dim fldcount As Integer = 0
                 ' Index 0 of FieldValues is never written. Element numbers follow fldcount, so
                 ' they stay consecutive when a name is skipped.
-                For indx As Integer = 1 To fieldcount
+                For indx As Integer = 1 To Math.Min(fieldcount, FieldNames.Length) - 1
                     XMLstrout = "<index" & fldcount + 1
                     If Not IsNothing(FieldNames(indx)) Then
                         If FieldNames(indx).ToLower = "filepath" Then
@@ -119,7 +119,7 @@ Partial Public Class frmMain
                             FieldValues(indx) = outpath
                         End If
                         XMLstrout &= " name=""" & FieldNames(indx) & """>" &
-                            FieldValues(indx)
+                            System.Security.SecurityElement.Escape(FieldValues(indx))
                         XMLstrout &= "</index" & fldcount + 1 & ">"
                         xmlOut.WriteLine(XMLstrout)
                         fldcount += 1
@@ -128,10 +128,11 @@ Partial Public Class frmMain
                 xmlOut.WriteLine("</Index>")
 
                 xmlOut.Close()
+                End Using
             End If
             '/////////////////////////////////////////////////////////////////////////////
         Catch ex As Exception
-
+            WriteLog("    CSV/XML export failed: " & ex.Message, 1)
         End Try
     End Sub
     ''' <summary>
@@ -182,11 +183,13 @@ Partial Public Class frmMain
                 Next
                 strCSVout = Path.GetDirectoryName(destFilePath) & "\" & Path.GetFileNameWithoutExtension(destFilePath) & ".csv"
                 csvout = System.IO.File.CreateText(strCSVout)
+                Using csvout
                 If Not DocTypeProps.RemoveCSVHeader Then
                     csvout.WriteLine(CsvHeader)
                 End If
                 csvout.WriteLine(Replace(CsvStr, "'", Chr(34)))
                 csvout.Close()
+                End Using
             End If
             '/////////////////////////////////////////////////////////////////////////////////
             'now create an xml file 
@@ -199,6 +202,7 @@ Partial Public Class frmMain
                 End If
 
                 Xmlfile = System.IO.File.CreateText(strXMLout)
+                Using Xmlfile
                 Xmlfile.WriteLine("<?xml version=""1.0"" ?>")
                 Xmlfile.WriteLine("<Index>")
                 For indx As Integer = 1 To fieldnum
@@ -210,7 +214,7 @@ Partial Public Class frmMain
                             strXMLValue(indx) = destFilePath
                         End If
                         XMLstrout &= " name=""" & strxmlname(indx) & """>" &
-                            strXMLValue(indx)
+                            System.Security.SecurityElement.Escape(strXMLValue(indx))
                         XMLstrout &= "</index" & x + 1 & ">"
                         Xmlfile.WriteLine(XMLstrout)
                         x += 1
@@ -218,9 +222,10 @@ Partial Public Class frmMain
                 Next
                 Xmlfile.WriteLine("</Index>")
                 Xmlfile.Close()
+                End Using
             End If
         Catch ex As Exception
-
+            WriteLog("    CSV/XML save failed: " & ex.Message, 1)
         End Try
     End Sub
 
@@ -394,8 +399,8 @@ Partial Public Class frmMain
             Dim strPrompt As String = ""
 
             Dim regexOp As RegexOptions = SetRegexOptions()
-            ' A pattern that does not compile throws and is caught below, which returns False
-            ' without any warning.
+            ' A pattern that does not compile throws and is caught below, which warns and
+            ' returns False.
             Dim reRequired As Regex = New Regex(inRule, regexOp)
             If reRequired.IsMatch(InValue) Then
                 Return True
@@ -418,6 +423,9 @@ Partial Public Class frmMain
             End If
             Return True
         Catch exRegEx As Exception
+            If Not IndexProps.DisablePrompts Then
+                popupWarning("The validation rule for " & inField & " could not be applied: " & exRegEx.Message)
+            End If
             Return False
         End Try
     End Function
@@ -544,6 +552,7 @@ Partial Public Class frmMain
             OCRoutstring = IRServices.GDOcrClipboard("", mvarOCRClip, TessConfidence, ocrConfidenceLevel, zoneOCR)
             _gdPictureImaging.TiffCloseMultiPageFile(HandleImage)
             _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
+            HandleImage = 0
             OCRoutstring = PrepareOCRString(OCRoutstring)
             ocrSource = "Tess"
             If infield.RegexRule <> "" Then
@@ -572,8 +581,11 @@ Partial Public Class frmMain
             _gdPictureImaging.SaveAsTIFF(mvarOCRClip, strOCRClipFile,
                         GdPicture14.TiffCompression.TiffCompressionCCITT4)
 
-            _gdPictureImaging.TiffCloseMultiPageFile(HandleImage)
-            _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
+            If HandleImage <> 0 Then
+                _gdPictureImaging.TiffCloseMultiPageFile(HandleImage)
+                _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
+                HandleImage = 0
+            End If
 
             SetOCRProperties()
 
@@ -656,7 +668,9 @@ Partial Public Class frmMain
 
         End If
         WriteLog("    OCR " & zoneName & "= " & OCRRegion & "(" & ocrSource & " Confidence= " & ocrConfidence.ToString & "%", 1)
-        _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
+        If HandleImage <> 0 Then
+            _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
+        End If
         HandleImage = 0
         ' Spaces are removed after the log line, so the log still shows them.
         If DocTypeProps.enhanceProps.zoneRemoveSpaces Then
