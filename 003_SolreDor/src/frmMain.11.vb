@@ -154,7 +154,7 @@ Partial Public Class frmMain
                             End If
                             If Not IsDate(strControlText) Then
                                 popupWarning("Please enter a valid date in the field: " & strControlTag)
-                                Return ""
+                                Return False
                             End If
                             If IndexProps.IndexDBType.ToLower = "sql" Then
                                 strControlText = "'" & strControlText & "'"
@@ -222,9 +222,9 @@ Partial Public Class frmMain
                 If strXMLName(intLoopCounter) <> "" Then
                     If strFileRename.ToLower.Contains(strXMLName(intLoopCounter).ToLower) Then
                         ' file rename string contains the current field name and ThenThen so this is a "Then" statement and we need to gather the values from the 1st Then statement
-                        strFileRename = Regex.Replace(strFileRename, "ThenThen%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter), RegexOptions.IgnoreCase)
+                        strFileRename = Regex.Replace(strFileRename, "ThenThen%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
                     End If
-                    strFileRename = Regex.Replace(strFileRename, "%field" & intLoopCounter.ToString, strXMLValue(intLoopCounter), RegexOptions.IgnoreCase)
+                    strFileRename = Regex.Replace(strFileRename, "%field" & intLoopCounter.ToString & "(?!\d)", strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
                 End If
             Next
 
@@ -253,7 +253,7 @@ Partial Public Class frmMain
                 For Each childControl In PanelIndexFile.Controls
                     If TypeOf (childControl) Is TextBox Or TypeOf (childControl) Is ComboBox Then
                         If InStr(strFileRename.ToLower, childControl.Tag.tolower) > 0 Then
-                            strFileRename = Replace(strFileRename.ToLower, "%" & childControl.Tag.tolower, childControl.Text)
+                            strFileRename = Replace(strFileRename, "%" & childControl.Tag.tolower, childControl.Text, 1, -1, CompareMethod.Text)
                         End If
                     End If
                 Next
@@ -271,7 +271,7 @@ Partial Public Class frmMain
                     For Each childControl In PanelIndexFile.Controls
                         If TypeOf (childControl) Is TextBox Or TypeOf (childControl) Is ComboBox Then
                             If InStr(strNewOutputFolder.ToLower, childControl.Tag.tolower) > 0 Then
-                                strNewOutputFolder = Replace(strNewOutputFolder.ToLower, "%" & childControl.Tag.tolower, childControl.Text)
+                                strNewOutputFolder = Replace(strNewOutputFolder, "%" & childControl.Tag.tolower, childControl.Text, 1, -1, CompareMethod.Text)
                             End If
                         End If
                     Next
@@ -286,8 +286,10 @@ Partial Public Class frmMain
 
                 For intLoopCounter = 1 To FieldCount - 1
 
-                    strNewOutputFolder = Regex.Replace(strNewOutputFolder, "%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter), RegexOptions.IgnoreCase)
-                    strNewOutputFolder = Regex.Replace(strNewOutputFolder, "%field" & intLoopCounter.ToString, strXMLValue(intLoopCounter), RegexOptions.IgnoreCase)
+                    If strXMLName(intLoopCounter) <> "" Then
+                        strNewOutputFolder = Regex.Replace(strNewOutputFolder, "%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                        strNewOutputFolder = Regex.Replace(strNewOutputFolder, "%field" & intLoopCounter.ToString & "(?!\d)", strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                    End If
 
                 Next
                 strNewOutputFolder = ReplaceSpecialCharacters(strNewOutputFolder, True)  ' remove invalid filepath characters (escape characcters for access and double quotes for sql)
