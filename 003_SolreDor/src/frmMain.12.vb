@@ -245,10 +245,10 @@ Partial Public Class frmMain
 
             ' See if mandatory flag is set for each zone, use zone boxes for this
             chkZone1.Tag = GetDataKey(DocTypeProps.MandatoryZones, 0, "|")
-            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
-            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
-            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
-            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 5, "|")
+            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 1, "|")
+            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
+            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
+            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
             ' init all zones checkboxes to unchecked
             chkZone1.Checked = False
             chkZone2.Checked = False
