@@ -14,7 +14,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Loads a doc type profile into the window: the INI and database settings, the sample image or
     ''' PDF, then optional auto-rotation, anchor OCR, barcode reading and zone OCR. Any exception is
-    ''' swallowed after the cursor is reset.
+    ''' shown to the user after the cursor is reset.
     ''' </summary>
     Private Sub LoadDocType(ByVal strDocType As String)
         Try
@@ -147,13 +147,13 @@ Partial Public Class frmMain
                                     ' Rotate270, and 90 + 270 = 360.
                                     If iRotation = 90 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                                        popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                        popupNotification("   Rotated page 1 90 degrees")
                                     ElseIf iRotation = 180 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                                        popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                        popupNotification("   Rotated page 1 180 degrees")
                                     ElseIf iRotation = 270 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                                        popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                        popupNotification("   Rotated Page 1 270 degrees")
                                     End If
                                     _document.DiscardOcrResult()
                                     _document.Close()
@@ -231,13 +231,13 @@ Partial Public Class frmMain
 
                                     If iRotation = 90 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                                        popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                        popupNotification("   Rotated page 1 90 degrees")
                                     ElseIf iRotation = 180 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                                        popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                        popupNotification("   Rotated page 1 180 degrees")
                                     ElseIf iRotation = 270 Then
                                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                                        popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                        popupNotification("   Rotated Page 1 270 degrees")
                                     End If
                                     _document.DiscardOcrResult()
                                     _document.Close()
@@ -316,6 +316,7 @@ Partial Public Class frmMain
                             Dim tiffilepath As String = Temp_Path() & "\" & Guid.NewGuid().ToString() & ".tif"
                             _gdPictureImaging.SaveAsTIFF(mvarrenderpage, tiffilepath, TiffCompression.TiffCompressionCCITT4)
                             MiningResult = IRServices.ReadBarcodes(tiffilepath, 1, 1)
+                            IO.File.Delete(tiffilepath)
                             '       clean up form items and prepare for extraction
                             '       now read the pages and display the required data
                             '       Make sure the user controls have the right information and that account for empty strings
@@ -362,6 +363,7 @@ Partial Public Class frmMain
             End If
         Catch ex As Exception
             Cursor = DefaultCursor
+            popupWarning(ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -406,6 +408,7 @@ Partial Public Class frmMain
             ' try to get the confidence
             ' this should only happen if i is > 0
             ' could be trimming the results as needed
+            selText = ""
             If inProps.Fields(i).zoneLocation <> "" Then
                 selText = OCRRegion(currentpage, i, inProps.Fields(i), intConfidence, False, GDOCRResults, True)
                 ' A confidence of 0 counts as no OCR data: the label is hidden and the box goes
@@ -556,6 +559,7 @@ Partial Public Class frmMain
                 dbSavePrivacySettings(gboxIDentitySettings)
             End If
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
     End Sub
 
