@@ -105,6 +105,7 @@ Partial Public Class frmMain
                             PDFfilefullpath = Temp_Path() & Path.GetFileNameWithoutExtension(PDFfilefullpath) & ".pdf"
                             Cursor = System.Windows.Forms.Cursors.WaitCursor
                             _gdPictureImaging.SelectPage(mvarrenderpage, 1)
+                            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
                         Case ".PDF"
                             ' The measurement unit is set to points and the origin to top-left
@@ -213,6 +214,8 @@ Partial Public Class frmMain
                 Cursor = System.Windows.Forms.Cursors.Default
             End Using
         Catch ex As Exception
+            Cursor = System.Windows.Forms.Cursors.Default
+            popupWarning(ex.Message)
         End Try
     End Sub
 
