@@ -14,7 +14,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' This rebuilds the profile nodes under the first tree node and the bookmark type list from
     ''' table 0 of ProfileDataSet. Rows with a null DocClassName are skipped. Exceptions are
-    ''' swallowed, so a failure can leave a partly filled tree.
+    ''' reported, and a failure can leave a partly filled tree.
     ''' </summary>
     Private Sub reloadCurrentDBDocTypes()
         Try
@@ -85,7 +85,7 @@ Partial Public Class frmMain
             AdvTreeDocTypes.Refresh()
             AdvTreeDocTypes.Nodes(0).ExpandAll()
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -112,6 +112,7 @@ Partial Public Class frmMain
             ' it was.
             DBUpdateZoneSettings(MiningProps.DocumentType, 1, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        dlgRegEx.Dispose()
     End Sub
 
     Private Sub btnEditZone2Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone2Regex.Click
@@ -131,6 +132,7 @@ Partial Public Class frmMain
             MiningProps.Fields(2).RegexRule = strOutboundRegex
             DBUpdateZoneSettings(MiningProps.DocumentType, 2, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        dlgRegEx.Dispose()
     End Sub
     Private Sub btnEditZone3Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone3Regex.Click
         Dim blnPlus As Boolean = (IRSession.FeatureSet And 3) <> 0
@@ -147,6 +149,7 @@ Partial Public Class frmMain
             MiningProps.Fields(3).RegexRule = strOutboundRegex
             DBUpdateZoneSettings(MiningProps.DocumentType, 3, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        dlgRegEx.Dispose()
     End Sub
 
     Private Sub btnEditZone4Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone4Regex.Click
@@ -164,6 +167,7 @@ Partial Public Class frmMain
             MiningProps.Fields(4).RegexRule = strOutboundRegex
             DBUpdateZoneSettings(MiningProps.DocumentType, 4, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        dlgRegEx.Dispose()
     End Sub
 
     Private Sub btnEditZone5Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone5Regex.Click
@@ -183,6 +187,7 @@ Partial Public Class frmMain
             MiningProps.Fields(5).RegexRule = strOutboundRegex
             DBUpdateZoneSettings(MiningProps.DocumentType, 5, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        dlgRegEx.Dispose()
     End Sub
     Private Sub chkSaveXMLDoctype_CheckedChanged(sender As Object, e As EventArgs) Handles chkSaveXMLDocType.CheckedChanged
         MiningProps.SaveXML = chkSaveXMLDocType.Checked
@@ -234,6 +239,10 @@ Partial Public Class frmMain
                         IRServices.ConvertImageToPDF(strFilePath, strNewTempPDF, IRSession.RenderDPI, intPageCount)
                         strFilePath = strNewTempPDF
                 End Select
+                If strFilePath = strNewTempPDF Then
+                    GdViewerIndexing.DisplayFromFile(strFilePath)
+                    lblIndexingPage.Text = "Page" & vbCrLf & "1 of " & GdViewerIndexing.PageCount.ToString
+                End If
                 If GdViewerIndexing.PageCount > 1 Then
                     btnIndexNextPage.Enabled = True
                 End If
@@ -256,11 +265,12 @@ Partial Public Class frmMain
                 Next
 
             End If
-            ' If anything above throws, the exception is swallowed and this tab switch is skipped.
+            ' If anything above throws, the exception is reported and this tab switch is skipped.
             tabMain.SelectedTab = TabItemIndexingUI
 
         Catch ex As Exception
-
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -296,7 +306,13 @@ Partial Public Class frmMain
                 End If
             End If
             Dim intCount As Integer
-            ' A new watch form is created and added to the watch panel on every call.
+            ' A watch form already in the panel (perhaps watching) is shown again; a new one is
+            ' created and added only on the first call.
+            If TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Any Then
+                tabMain.SelectedTab = TabItemWatch
+                CollapseMenuPanel()
+                Exit Sub
+            End If
             Dim frmWatch2 As New frmWatchFolder
 
             intCount = dbGetDocStatusCount("QC")
@@ -333,6 +349,7 @@ Partial Public Class frmMain
             ' When the watch form sends a file to QA, this handler recounts the QA tile.
             AddHandler frmWatch2.FileSenttoQA, AddressOf FileSenttoQA
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -404,7 +421,6 @@ Partial Public Class frmMain
     Private Sub TreeGXQA_NodeClick(sender As Object, e As TreeGXNodeMouseEventArgs) Handles TreeGXQA.NodeClick
         Try
             Dim strGuid As String = ""
-            Dim PDFDoc As New GdPicturePDF
             Dim intPageNo As Integer = 0
             Dim strBadmessage As String = ""
             Dim strQADoctypeName As String = ""
@@ -498,12 +514,16 @@ Partial Public Class frmMain
 
             DocTypeProps = LoadProcessingSettings(strQADoctypeName)
 
-            ' This renders a page of GDcurrentPDF, which is loaded above only when the QA file is
-            ' a .pdf. The page is rendered at RenderDPI into a TIFF with a fresh GUID name, and
+            ' For a .pdf this renders a page of GDcurrentPDF at RenderDPI; an image file is loaded
+            ' directly. The image is saved into a TIFF with a fresh GUID name, and
             ' barcodes are read from that file rather than from the source.
             If MiningProps.BarcodeMining = True Then
                 Dim newJob As String = Temp_Path() & "\" & Guid.NewGuid.ToString & ".tif"
-                intImageID = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                If Path.GetExtension(strRedactedFile).ToLower = ".pdf" Then
+                    intImageID = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                Else
+                    intImageID = _gdPictureImaging.CreateGdPictureImageFromFile(strRedactedFile)
+                End If
                 _gdPictureImaging.TiffSaveAsMultiPageFile(intImageID, newJob, GdPicture14.TiffCompression.TiffCompressionAUTO)
                 _gdPictureImaging.TiffCloseMultiPageFile(intImageID)
                 ' The rendered image is released once the TIFF is written, because only the file
