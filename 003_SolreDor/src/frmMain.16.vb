@@ -88,7 +88,7 @@ Partial Public Class frmMain
                     ' With both mining modes on, the index group is used to place the barcode and
                     ' reason groups before it is hidden.
                     gboxBarcodeResults.Top = GroupIndexFile.Top + GroupIndexFile.Height + 50
-                    gboxQCReason.Top = gboxBarcodeResults.Top + GroupIndexFile.Height + 50
+                    gboxQCReason.Top = gboxBarcodeResults.Top + gboxBarcodeResults.Height + 50
                     GroupIndexFile.Visible = False
 
                 Else
@@ -149,6 +149,10 @@ Partial Public Class frmMain
             Dim tmpImage As Integer
             ' The rendered page is kept in m_currentImage. A result of 0 means nothing could be
             ' rendered, and no regions are drawn.
+            If m_currentImage <> 0 AndAlso m_currentImage <> mvarrenderpage Then
+                _gdPictureImaging.ReleaseGdPictureImage(m_currentImage)
+                m_currentImage = 0
+            End If
             m_currentImage = inPDF.RenderPageToGdPictureImage(CSng(IRSession.RenderDPI), True)
             If m_currentImage = 0 Then
                 popupWarning("No file Is loaded to process")
@@ -465,7 +469,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
 
@@ -642,11 +646,11 @@ Partial Public Class frmMain
 
             Dim tmpfil As String
             Dim tmpRenam As String = MiningProps.FileRenameString
-            ' A file sent back from rejection keeps ".rejected" at the end. The lower-cased path
-            ' is stripped of it so the real extension is found: "C:\In\Scan.PDF.rejected" gives
-            ' extension ".pdf". The file name used for %filename is then lower case.
+            ' A file sent back from rejection keeps ".rejected" at the end. The path is stripped
+            ' of it, ignoring case, so the real extension is found: "C:\In\Scan.PDF.rejected"
+            ' gives extension ".PDF". The file name used for %filename keeps its case.
             If InFile.ToLower.Contains(".rejected") Then
-                strF = InFile.ToLower.Replace(".rejected", "")
+                strF = Replace(InFile, ".rejected", "", 1, -1, CompareMethod.Text)
                 tmpext = IO.Path.GetExtension(strF)
             Else
                 strF = IO.Path.GetFileName(InFile)
@@ -664,14 +668,14 @@ Partial Public Class frmMain
                 tmpName = System.Guid.NewGuid.ToString
             End If
 
-            ' Token detection ignores case, but each Replace matches only the exact spelling
-            ' given. So "%Split" or "%SEQ" is detected and left in the name, while %filename is
-            ' replaced in three spellings only. Both %split and %seq take the same split number.
+            ' Token detection ignores case. %split and %seq are replaced in any case, while
+            ' %filename is replaced in three spellings only. Both %split and %seq take the same
+            ' split number.
             If tmpName.ToLower.Contains("%split") Then
-                tmpName = tmpName.Replace("%split", ActiveFile.SplitNumber.ToString)
+                tmpName = Replace(tmpName, "%split", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
             End If
             If tmpName.ToLower.Contains("%seq") Then
-                tmpName = tmpName.Replace("%seq", ActiveFile.SplitNumber.ToString)
+                tmpName = Replace(tmpName, "%seq", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
             End If
             If tmpName.ToLower.Contains("%filename") Then
                 tmpName = tmpName.Replace("%filename", IO.Path.GetFileNameWithoutExtension(strF))
@@ -684,10 +688,10 @@ Partial Public Class frmMain
                 tmpFolder = GetFileName(MiningProps.FolderString, strBarcodes, "|", tmpName, strTextmined, 1)
                 tmpFolder = ReplaceSpecialCharacters(tmpFolder, True)
                 If tmpFolder.ToLower.Contains("%split") Then
-                    tmpFolder = tmpFolder.Replace("%split", ActiveFile.SplitNumber.ToString)
+                    tmpFolder = Replace(tmpFolder, "%split", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
                 End If
                 If tmpFolder.ToLower.Contains("%seq") Then
-                    tmpFolder = tmpFolder.Replace("%seq", ActiveFile.SplitNumber.ToString)
+                    tmpFolder = Replace(tmpFolder, "%seq", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
                 End If
 
                 outDestPath = tmpFolder & "\" & tmpName & tmpext
@@ -716,8 +720,11 @@ Partial Public Class frmMain
             Dim strbackfile As String = ""
             ' The check is repeated, so the MoveFile branch runs only if the file is freed between
             ' the two calls. A file still in use is copied, not moved, and stays at its source.
-            ' This branch does not pick a sequence name, and File.Copy throws if the destination
-            ' already exists.
+            ' An existing destination is first given a sequence name, so neither branch
+            ' overwrites it.
+            If System.IO.File.Exists(outDestPath) Then
+                outDestPath = GetSequFileName(outDestPath)
+            End If
             If FileInUse(InFile) Then
                 If FileInUse(InFile) Then
                     mvarExceptionCount = mvarExceptionCount + 1
@@ -805,7 +812,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
 
