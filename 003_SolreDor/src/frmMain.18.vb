@@ -8,6 +8,7 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     Private mvarOCRClip As Integer
+    Private mvarOCRProcessed As Integer
 
 
     Private Sub MetroTilePanelSponsors_ItemClick(sender As Object, e As EventArgs)
@@ -52,7 +53,10 @@ Partial Public Class frmMain
             Dim docufirating As Single
 
             'create clone before any modifications happen
+            GdViewerOCRImageProcessed.CloseDocument()
+            If mvarOCRProcessed <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(mvarOCRProcessed)
             nicomcontainer = _gdPictureImaging.CreateClonedGdPictureImage(mvarOCRClip)
+            mvarOCRProcessed = nicomcontainer
 
             If _gdPictureImaging.IsBitonal(nicomcontainer) = False Then
                 sldOCRThreshold.Enabled = True
@@ -204,6 +208,8 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
+            WriteLog("ProcessOCRTest: " & ex.Message, 1)
+            popupWarning("The zone test could not be completed: " & ex.Message)
 
         End Try
 
@@ -346,7 +352,7 @@ Partial Public Class frmMain
 
         btnSetField1Zone.left = scDTBottom.SplitterDistance - 70
         btnEditZone1Regex.left = scDTBottom.SplitterDistance - 36
-        txtSimpleField1.Width = btnSetField2Zone.left - 72
+        txtSimpleField1.Width = btnSetField1Zone.Left - 72
         lblField1Confidence.Left = txtSimpleField1.Left
 
         txtSimpleField2.Width = txtSimpleField1.Width
@@ -412,6 +418,7 @@ Partial Public Class frmMain
             GDcurrentPDF.SelectPage(intCurrentPage)
             mvarrenderpage = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
         Else
+            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
             _gdPictureImaging.SelectPage(CurrentDoc.GDImageID, intCurrentPage)
             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
         End If
