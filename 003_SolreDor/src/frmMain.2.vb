@@ -206,7 +206,11 @@ Partial Public Class frmMain
                 ' This deletes the existing temp tree recursively, including all files from a
                 ' previous run. If a locked file stops the delete, the failure is only logged and
                 ' the folder may be left partly cleared.
-                Directory.Delete(Temp_Path(), True)
+                Try
+                    Directory.Delete(Temp_Path(), True)
+                Catch ex As Exception
+                    WriteLog("Could Not clear the temp folder " & ex.Message, LogLevel.Warn)
+                End Try
                 Directory.CreateDirectory(Temp_Path())
                 If Not Directory.Exists(Temp_Path() & "\Thread1") Then
                     Directory.CreateDirectory(Temp_Path() & "\Thread1")
