@@ -144,8 +144,8 @@ Partial Public Class frmMain
             'scanner
             chkDuplex.Checked = ScannerProps.Duplex
             ' TwainSource is used as a list index. A stored index past the end of the scanner list
-            ' throws, and the outer Catch then skips the resolution and mode lines below.
-            If cmbScanners.Items.Count > 0 Then
+            ' is not applied.
+            If cmbScanners.Items.Count > 0 AndAlso ScannerProps.TwainSource < cmbScanners.Items.Count Then
                 cmbScanners.SelectedIndex = ScannerProps.TwainSource
             End If
 
