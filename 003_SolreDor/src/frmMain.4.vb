@@ -462,14 +462,18 @@ Partial Public Class frmMain
                     End If
 
                     '
+                Else
+                    Return False
                 End If
                 '
+            Else
+                Return False
             End If
 
             ModCCP.TotalFileSize = ModCCP.TotalFileSize + CurrentFileSize 'Needed a better define for total file size.  Use in sizeprocesseddocuments or watching for directories
-            ' This is reached even when the file was missing or failed to load. Only a refused
-            ' password, a document still encrypted after the password step, or an exception
-            ' return False.
+            ' This is reached only when the file was loaded. A missing file, a failed load, a
+            ' refused password, a document still encrypted after the password step, or an
+            ' exception return False.
             OpenPDFFile = True
 
         Catch ex As Exception
@@ -505,9 +509,9 @@ Partial Public Class frmMain
 
             If (myPdfFile.GetStat() = GdPictureStatus.OK) Then
 
-                ' errorExist starts True and only a successful SetBookmarkAction clears it. A
-                ' failure on the first page therefore stops the loop, which otherwise ends
-                ' after page 4.
+                ' errorExist is set True for each page and only a successful SetBookmarkAction
+                ' clears it. A failure on any page therefore stops the loop, which otherwise
+                ' ends after page 4.
                 Dim errorExist As Boolean = True
                 Dim countPage As Integer = 0
 
@@ -523,6 +527,7 @@ Partial Public Class frmMain
                     ' Create 4 pages to navigate.
                     Do
                         countPage += 1
+                        errorExist = True
 
                         ' Create a new A4 page.
                         If (myPdfFile.NewPage(21, 29.7) = GdPictureStatus.OK) Then
@@ -672,9 +677,10 @@ Partial Public Class frmMain
                 Dim msg As String = "This is a Not For Resale License and can be used for promotional purposes only."
             End If
             '
-            Dim emailForm As New frmEmail(GDcurrentPDF, thumbPages)
-            '
-            emailForm.ShowDialog()
+            Using emailForm As New frmEmail(GDcurrentPDF, thumbPages)
+                '
+                emailForm.ShowDialog()
+            End Using
             '
 
         Catch ex As Exception
