@@ -471,9 +471,9 @@ Partial Public Class frmMain
         Try
             GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
             GDcurrentPDF.CloseDocument()
-            End
+            btnExit_Click(sender, e)
         Catch ex As Exception
-            End
+            btnExit_Click(sender, e)
         End Try
 
     End Sub
