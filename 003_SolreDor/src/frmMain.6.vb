@@ -200,7 +200,7 @@ Partial Public Class frmMain
             SaveFileDialog1.InitialDirectory = Path.GetDirectoryName(DefaultiniFile)
             SaveFileDialog1.FileName = Path.GetFileName(DefaultiniFile)
             SaveFileDialog1.Filter = " Profile Settings (ini)|*.ini"
-            SaveFileDialog1.ShowDialog()
+            If SaveFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
             If SaveFileDialog1.FileName <> "" Then
                 DefaultiniFile = SaveFileDialog1.FileName
                 SaveSettings(DefaultiniFile)
@@ -217,7 +217,7 @@ Partial Public Class frmMain
             dbSavePrivacySettings(gboxIDentitySettings)
             dbSaveGlobalAuditSettings(chkAuditInfractions.Checked, chkAuditDetails.Checked, cmbPrivacyControlMethod.SelectedIndex)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
     Private Sub chkOCRisOthers_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkOCRisOthers.CheckedChanged
