@@ -111,6 +111,7 @@ Partial Public Class frmMain
             'If no next ID then exit function (and do not call it recusively)
             If bookmarkID = 0 Then Exit Do
         Loop
+        If msglog <> "" Then WriteDebug("  ParseBookmarkstoGDBmrk:" & vbCrLf & msglog, 0)
 
     End Sub
 
@@ -396,6 +397,7 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
