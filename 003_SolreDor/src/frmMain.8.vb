@@ -56,6 +56,7 @@ Partial Public Class frmMain
             Dim intClipID As Integer = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, ROIX, ROIY, ROIWidth, ROIHeight)
             Dim intConfidence As Integer
             _gdPictureImaging.SaveAsTIFF(intClipID, strTargetFile, TiffCompression.TiffCompressionCCITT4)
+            _gdPictureImaging.ReleaseGdPictureImage(intClipID)
 
             If ModuleStartUp.MiningProps.TextMining Then
 
@@ -138,10 +139,13 @@ Partial Public Class frmMain
                         fPageElementTop, fPageElementWidth, fPageElementHeight)
 
 
+                    Dim intPrevOCRClip As Integer = mvarOCRClip
                     mvarOCRClip = _gdPictureImaging.CreateClonedGdPictureImage(imgOCRArea)
                     GdViewerOCROriginal.DisplayFromGdPictureImage(mvarOCRClip)
+                    If intPrevOCRClip <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(intPrevOCRClip)
 
                     _gdPictureImaging.SaveAsTIFF(imgOCRArea, strOCRTargetFile, TiffCompression.TiffCompressionAUTO)
+                    _gdPictureImaging.ReleaseGdPictureImage(imgOCRArea)
 
 
                     ' If myTextControl is none of the five fields, imageType stays empty and the
@@ -296,7 +300,7 @@ Partial Public Class frmMain
                     selectedregion = gdviewerminingOverview.GetRegionSelected(intRegionIDs(k))
                     If selectedregion = True Then
                         blnCurrentZone = True
-                        mvarSelectedRegion = k
+                        mvarSelectedRegion = intRegionIDs(k)
                         mvarselectedzone = k
 
 
@@ -374,7 +378,8 @@ Partial Public Class frmMain
                 ' updating a field zone.
                 If mvarSelectedRegion = mvarAnchorROIRegion Then
 
-                    ModuleStartUp.MiningProps.AnchorROI.X = regionLeft
+                    ModuleStartUp.MiningProps.AnchorROI.X = gdviewerminingOverview.GetRegionLeftPixels(
+                        mvarAnchorROIRegion)
                     ModuleStartUp.MiningProps.AnchorROI.Y = gdviewerminingOverview.GetRegionTopPixels(
                         mvarAnchorROIRegion)
                     ModuleStartUp.MiningProps.AnchorROI.Width = gdviewerminingOverview.GetRegionWidthPixels(
@@ -416,7 +421,7 @@ Partial Public Class frmMain
                         selectedregion = gdviewerminingOverview.GetRegionSelected(intRegionIDs(k))
                         If selectedregion = True Then
                             blnCurrentZone = True
-                            mvarSelectedRegion = k
+                            mvarSelectedRegion = intRegionIDs(k)
                             mvarselectedzone = k
 
                             Exit Do
@@ -489,7 +494,7 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -621,10 +626,10 @@ Partial Public Class frmMain
             If ModuleStartUp.MiningProps.HasAnchorString Then
                 startx = startx - ModuleStartUp.MiningProps.AnchorLeft
                 starty = starty - ModuleStartUp.MiningProps.AnchorTop
-                ' Unlike the mouse-up path, the anchored string built here never carries a page
-                ' suffix.
+                ' As in the mouse-up path, pages after the first append ":page".
                 ZoneLocationStr = "AOCR-" + (ModuleStartUp.MiningProps.AnchorString + ":" + startx.ToString + ":" + starty.ToString _
                                              + ":" + w.ToString + ":" + h.ToString)
+                If intCurrentPage <> 1 Then ZoneLocationStr = ZoneLocationStr + ":" + intCurrentPage.ToString()
 
             Else
 
