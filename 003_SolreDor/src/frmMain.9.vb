@@ -118,6 +118,16 @@ Partial Public Class frmMain
             I = 0
             ' Only the panel is cleared here; the hidden and required field lists are appended to
             ' and not reset.
+            For oldIdx As Integer = PanelIndexFile.Controls.Count - 1 To 0 Step -1
+                Dim oldCtrl As Control = PanelIndexFile.Controls(oldIdx)
+                Dim oldFont As System.Drawing.Font = Nothing
+                Dim oldImage As System.Drawing.Image = Nothing
+                If oldCtrl.Font IsNot PanelIndexFile.Font Then oldFont = oldCtrl.Font
+                If TypeOf oldCtrl Is PictureBox Then oldImage = CType(oldCtrl, PictureBox).Image
+                oldCtrl.Dispose()
+                If oldFont IsNot Nothing Then oldFont.Dispose()
+                If oldImage IsNot Nothing Then oldImage.Dispose()
+            Next
             PanelIndexFile.Controls.Clear()
             If IsNothing(myDS) Then
                 popupWarning("No database has been configured")
@@ -134,6 +144,8 @@ Partial Public Class frmMain
             GdViewerIndexing.Cursor = Cursors.WaitCursor
             ' An empty profile leaves the panel empty.
             If myDS.Tables(0).Rows.Count = 0 Then
+                Me.Cursor = Cursors.Default
+                GdViewerIndexing.Cursor = Cursors.Default
                 Exit Sub
             End If
             For J = 0 To myDS.Tables(0).Rows.Count - 1
@@ -281,9 +293,9 @@ Partial Public Class frmMain
                                 End If
                                 flddispaly = True
                                 If dropdownTextField <> dropDownValueField Then
-                                    ComboControlIsItemValueField(EditableCount) = True
+                                    ComboControlIsItemValueField(ctr) = True
                                 Else
-                                    ComboControlIsItemValueField(EditableCount) = False
+                                    ComboControlIsItemValueField(ctr) = False
                                 End If
                             End If
 
@@ -295,8 +307,6 @@ Partial Public Class frmMain
                             dropdownDS = ModDB.getDataSet(sqlstr, connstr, "sql")
                             popWidth = dropdownDS.Tables(0).Rows.Count
                         ElseIf LCase(ModuleStartUp.IndexProps.IndexDBType) = "xls" Then
-                            ' This branch replaces the query built above with a fixed one.
-                            sqlstr = "SELECT Distinct DocType FROM Documents order by " & dropdownTextField & " ASC "
                             connstr = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & indexDBName & "; User Id=; Password="
                             dropdownDS = ModDB.getDataSet(sqlstr, connstr, "xls")
                             popWidth = dropdownDS.Tables(0).Rows.Count
@@ -342,12 +352,11 @@ Partial Public Class frmMain
                                     dropdownItem = ""
 
                                     If DataType.ToLower = "numeric" Then
-                                        ' Numeric fields always read the column "Section",
-                                        ' whatever fldname is, and skip rows where it is not
-                                        ' numeric.
-                                        If IsNumeric(dropdownRow("Section")) Then
+                                        ' Numeric fields read the column named by fldname and
+                                        ' skip rows where it is not numeric.
+                                        If IsNumeric(dropdownRow(fldname)) Then
 
-                                            ictrl = dropdownRow("Section")
+                                            ictrl = dropdownRow(fldname)
                                             dropdownItem = ictrl
                                         End If
                                     Else
@@ -706,6 +715,7 @@ Partial Public Class frmMain
                             maxConfidenceUSE = 0
                         End If
 
+                        _gdPictureImaging.ReleaseGdPictureImage(ClonedID)
                         IRServices.GDSetOCRROI(0, 0, 0, 0)
                         strgdocr = IRServices.GDOcrClipboard(tempTiffFile, 0, MaxConfidenceGD1, maxConfidenceGOOGLE, strocrChars)
 
