@@ -91,10 +91,10 @@ Public Class frmSave
     Private Sub chksaveToPDFA_CheckedChanged(sender As Object, e As EventArgs) Handles chksaveToPDFA.CheckedChanged
         If chksaveToPDFA.Checked = True Then
             ' Clearing these boxes fires their handlers, which hide the password fields again.
-            chkEncrypt.Checked = False
             chkDisableCopy.Checked = False
             chkDisablePrint.Checked = False
             chkDisableModify.Checked = False
+            chkEncrypt.Checked = False
         End If
 
         chkEncrypt.Enabled = Not chksaveToPDFA.Checked
