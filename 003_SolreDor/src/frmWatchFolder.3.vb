@@ -136,6 +136,7 @@ Partial Public Class frmWatchFolder
                 Exit Sub
             End If
         Catch ex As Exception
+            WriteLog("WatchFolder frmWatchFolder_Load: " & ex.ToString, 1)
         End Try
     End Sub
 
@@ -281,7 +282,7 @@ Partial Public Class frmWatchFolder
                     _row = ProfileDataSet.Tables(0).Rows(ip)
                     Dim _id As Integer = CInt(_row("ID"))
                     ' Only WorkflowName is checked for DBNull. A null in any other column throws
-                    ' here, and the empty Catch leaves the tree partly filled and btnStart
+                    ' here, and the Catch logs it, leaving the tree partly filled and btnStart
                     ' unchanged.
                     Dim sClass As String = CStr(_row("DocClassName"))
                     Dim docid As Integer = CInt(_row("ID"))
@@ -352,7 +353,7 @@ Partial Public Class frmWatchFolder
             Next
             btnStart.Enabled = True
         Catch ex As Exception
-
+            WriteLog("WatchFolder reloadCurrentDBDocTypes: " & ex.ToString, 1)
         End Try
     End Sub
 
