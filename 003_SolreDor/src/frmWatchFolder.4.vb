@@ -83,10 +83,7 @@ Partial Public Class frmWatchFolder
                             ' This read sits outside the per-profile Try, so a missing node here
                             ' ends the whole collection through the outer Catch rather than
                             ' skipping one profile.
-                            If AdvTreeDocTypes.Nodes(0).Nodes(n).IsSelected = False Then
-                            Else
-                                NewProfName = AdvTreeDocTypes.Nodes(0).Nodes(n).Text
-                            End If
+                            NewProfName = AdvTreeDocTypes.Nodes(0).Nodes(n).Text
                         Else
                             NewProfName = MiningPropsArray(j).DocumentType
                         End If
