@@ -109,6 +109,7 @@ Partial Public Class frmWatchFolder
             ' FileItems is indexed from 1 here.
             For X = 1 To maxFiles
                 checkSvcStatus()
+                Dim fileExceptionStart As Integer = mvarExceptionCount
                 GdViewerWatch.CloseDocument()
                 ' The tile text is DotNetBar markup, and Chr(34) supplies the quotes around +8.
                 ' The tiles refresh before each file, so they lag by one file until the refresh
@@ -137,6 +138,7 @@ Partial Public Class frmWatchFolder
 
 
                 WriteLog("  Processing " & Path.GetFileName(OriginalFileName), 1)
+                numpages = 0
                 ModDB.DBAddDocumentProcessed(NewFilePath, CurrentUser.EmailAddress, ProfileName, tmpUUID, "", numpages, MiningProps.WorkflowName, "", "Pending", "Pending")
 
                 ' Clears mining results so values from the previous file are not carried into this
@@ -191,7 +193,7 @@ Partial Public Class frmWatchFolder
 
                 'Convert File
                 ContentType = ""
-                Dim pdf As New GdPicture14.GdPicturePDF
+                Dim pdf As GdPicture14.GdPicturePDF = Nothing
 
 
                 Select Case Path.GetExtension(NewFilePath).ToUpper
@@ -206,7 +208,7 @@ Partial Public Class frmWatchFolder
                             numpages = IRServices.ConvertPDF2TIF(NewFilePath, SDSImagepath, False, PBarPage, lblPage)
                             If numpages = 0 Then
                                 ModDB.DBAddException(tmpUUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
-                                RejectFile(tmpUUID, NewFilePath, 0)
+                                RejectFile(tmpUUID, SourceFilePath, 0)
                                 Continue For
                             End If
                             ActiveFile.ActiveImage = SDSImagepath
@@ -221,6 +223,7 @@ Partial Public Class frmWatchFolder
 
                         Me.Cursor = Cursors.WaitCursor
                         IRServices.COnvertHTMLtoPDF(NewFilePath, tmpPath)
+                        Me.Cursor = Cursors.Default
                         NewFilePath = tmpPath
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         ContentType = "image"
@@ -242,6 +245,7 @@ Partial Public Class frmWatchFolder
                         ' The PDF is opened only to classify its content and count pages. It is
                         ' closed and disposed before ConvertPDF2TIF opens the same file, and the
                         ' TIF page count then replaces numpages.
+                        pdf = New GdPicture14.GdPicturePDF
                         pdf.LoadFromFile(NewFilePath, False)
                         Dim lStat As GdPictureStatus = pdf.GetStat()
                         ContentType = GetDocType(pdf)
@@ -260,13 +264,13 @@ Partial Public Class frmWatchFolder
                 End Select
 
                 If numpages = 0 Then
-                    mvarExceptionCount += 1
                     ModDB.DBAddException(tmpUUID, "Word Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                    RejectFile(tmpUUID, SourceFilePath, 0)
                 Else
-                    ' Runs only while no exception has been counted in this cycle; otherwise the
+                    ' Runs only while no exception has been counted for this file; otherwise the
                     ' file goes to RejectFile. mvarExceptionCount is reset only at the start of
                     ' the cycle.
-                    If mvarExceptionCount = 0 Then
+                    If mvarExceptionCount = fileExceptionStart Then
                         NumDocsProcessed += 1
                         Application.DoEvents()
                         Dim FileRenameString As String = MiningProps.FileRenameString
