@@ -91,15 +91,15 @@ Partial Public Class frmWatchFolder
                 GdViewerWatch.CloseDocument()
 
                 dr = TableDataset.Tables(0).Rows(i - 1)
-                If MiningProps.WorkflowName <> "" Then
-                    WorkflowDataSet = DBLoadWorkFlowTaskstoDataSet(MiningProps.WorkflowName)
-                End If
 
                 'Set New profile
                 ProfileName = dr("ProfileName")
                 ' This loads MiningProps for the row, and every later MiningProps read for this
                 ' document depends on it.
                 LoadProfileDBSettings(ProfileName, MiningProps)
+                If MiningProps.WorkflowName <> "" Then
+                    WorkflowDataSet = DBLoadWorkFlowTaskstoDataSet(MiningProps.WorkflowName)
+                End If
 
                 FileName = dr("SourceFile")
                 rtbLogging.Text &= " Processing " & Path.GetFileName(FileName) & vbCrLf
@@ -114,6 +114,7 @@ Partial Public Class frmWatchFolder
                 CurrentFile = Path.GetFileName(FileName)
 
                 Dim fileGUID As String = dr("UniqueID")
+                Dim docExceptionStart As Integer = mvarExceptionCount
                 ' Temp_Path is joined without a separator, so it must end with a backslash.
                 Dim tempOCRFile As String = Temp_Path & fileGUID & ".tif"
                 Dim tempViewerFile As String = Temp_Path & fileGUID & ".jpg"
@@ -158,7 +159,7 @@ Partial Public Class frmWatchFolder
                     GdViewerWatch.DisplayFirstPage()
                     GdViewerWatch.SetZoomFitViewer()
 
-                    dbUpdateDocumentLastStep(ActiveFile.UniqueID, "Viewing")
+                    dbUpdateDocumentLastStep(fileGUID, "Viewing")
                     Application.DoEvents()
                 End If 'show preview option
                 System.Threading.Thread.Sleep(100)
@@ -188,12 +189,18 @@ Partial Public Class frmWatchFolder
 
                 ElseIf FileExt = ".htm" OrElse FileExt = ".html" Then
                     Cursor = Cursors.WaitCursor
-                    If IRServices.COnvertHTMLtoPDF(FileName, newFileName) Then
+                    If IRServices.COnvertHTMLtoPDF(FileName, newFileName) = False Then
+                        Cursor = Cursors.Default
+                        DBAddException(fileGUID, "HTML Conversion", "COnvertHTMLtoPDF", "The File could not be converted to PDF")
+                        RejectFile(fileGUID, FileName, 0)
+                        Continue For
                     End If
+                    Cursor = Cursors.Default
                     FileName = newFileName
                 ElseIf FileExt = ".tif" OrElse FileExt = ".tiff" OrElse FileExt = ".jpg" OrElse FileExt = ".jpeg" OrElse FileExt = ".png" Then
                     DocType = "image"
                     ActiveFile.ActiveImage = FileName
+                    tempOCRFile = FileName
 
                     rtbLogging.Text &= "   -Converting Tif to PDF on " & Path.GetFileName(FileName) & vbCrLf
                     If IRServices.ConvertImageToPDF(FileName, newFileName, IRSession.RenderDPI, xIMGNumPages) = False Then
@@ -230,7 +237,7 @@ Partial Public Class frmWatchFolder
                 End If
 
 checkerrors:
-                If mvarExceptionCount = 0 Then
+                If mvarExceptionCount = docExceptionStart Then
 
                     NumDocsProcessed += 1
                     Application.DoEvents()
@@ -279,7 +286,7 @@ checkerrors:
                                     Continue For
                                 End If
                             End If
-                            WatchReleaseFile(fileGUID, FileName, DestString, BarResults, OCRResults)
+                            If WatchReleaseFile(fileGUID, FileName, DestString, BarResults, OCRResults) = False Then Continue For
                         Else
                             'reject file
                             rtbLogging.Text &= "   -Confidence levels Rejected to QA: " & OCRConf & vbCrLf
@@ -314,7 +321,7 @@ checkerrors:
                             System.IO.File.Move(tiffFile, tiffFile & ".completed")
                         Else
                             rtbLogging.Text &= "  -Releasing File" & vbCrLf
-                            WatchReleaseFile(fileGUID, FileName, DestString, BarResults, OCRResults)
+                            If WatchReleaseFile(fileGUID, FileName, DestString, BarResults, OCRResults) = False Then Continue For
                         End If
 
                     End If
@@ -362,8 +369,7 @@ checkerrors:
     ''' </summary>
     Private Function chkDocConfidence(inOCRConfidence As String, inBarConfidence As String, inocrresults As String, inbarresults As String, ConfThreshold As Integer) As Boolean
         Try
-            ' An empty confidence string splits into a single part, so no field passes the length
-            ' test and that mining type does not block release.
+            ' An empty confidence string is skipped, so that mining type does not block release.
             If IsNothing(inBarConfidence) Then inBarConfidence = ""
             If IsNothing(inOCRConfidence) Then inOCRConfidence = ""
             Dim tmpConfAry(5) As String
@@ -375,11 +381,10 @@ checkerrors:
 
                 'Check each fields result to see if there was any results and if the confidence is high enough.
                 For i = 0 To 2
-                    ' A field is checked only when the split gives more parts than its index plus
-                    ' one, so the last part is never checked. For example, "95|40" splits into two
-                    ' parts and only field 0 is checked. At most the first three fields are
-                    ' checked.
-                    If tmpConfAry.Length > i + 1 Then
+                    ' A field is checked when the split gives a non-empty part at its index. For
+                    ' example, "95|40" and "95|40|" both check fields 0 and 1. At most the first
+                    ' three fields are checked.
+                    If tmpConfAry.Length > i AndAlso tmpConfAry(i) <> "" Then
                         ' An empty result rejects the document whatever its confidence. If the
                         ' results string has fewer parts than the confidence string, this index
                         ' throws and the Catch returns False.
@@ -400,7 +405,7 @@ checkerrors:
                 tmpResults = inbarresults.Split("|")
                 'Check each fields result to see if there was any results and if the confidence is high enough.
                 For i = 0 To 2
-                    If tmpConfAry.Length > i + 1 Then
+                    If tmpConfAry.Length > i AndAlso tmpConfAry(i) <> "" Then
                         If tmpResults(i).Length = 0 Then
                             Return False
                         ElseIf IsNumeric(tmpConfAry(i)) Then
@@ -466,8 +471,7 @@ checkerrors:
             outDestPath = MiningProps.DestinationFolder & "\" & outDestPath
             'Check that directory exists
             If System.IO.Directory.Exists(IO.Path.GetDirectoryName(outDestPath)) = False Then
-                ' A failure here is counted and recorded, but the method does not return, so the
-                ' steps below still run.
+                ' A failure here is counted and recorded, and the method returns False.
                 Try
                     System.IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(outDestPath))
                 Catch ex As Exception
@@ -476,6 +480,7 @@ checkerrors:
                     batchexceptions = mvarExceptionCount
                     dbUpdateDocumentStatus(inGUID, "Rejected", "Problem creating destination directory.", 0)
                     DBAddException(inGUID, "CreateDirectory", "CreateDirectory", "Problem creating destination directory.")
+                    Return False
                 End Try
             End If
 
