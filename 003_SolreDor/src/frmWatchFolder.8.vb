@@ -22,12 +22,12 @@ Partial Public Class frmWatchFolder
 
             Dim ValDataset As New DataSet
             Dim strSQL As String = ""
-            ' Access needs date literals wrapped in #; the other database types get a quoted
-            ' string. Both use the current culture's short date format.
+            ' Access needs date literals wrapped in #, here in year-month-day form; the other
+            ' database types get a quoted string in the current culture's short date format.
             If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
                 strSQL = "SELECT ID, UserEmail, SourcePath, InfractionCount, InfractionTypes, CreatedDate FROM FileInfractions  "
                 If DateInputWatch.IsEmpty = False Then
-                    strSQL = strSQL & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    strSQL = strSQL & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                 End If
             Else
                 strSQL = "SELECT ID, UserEmail, SourcePath, InfractionCount, InfractionTypes, CreatedDate FROM FileInfractions  "
@@ -244,7 +244,7 @@ Partial Public Class frmWatchFolder
             Dim sThreads() As String
             sThreads = Split(cboMaxProcesses.SelectedItem, " ")
 
-            intThreads = Int(sThreads(0))
+            intThreads = CInt(2 ^ cboMaxProcesses.SelectedIndex)
 
             Application.DoEvents()
             Try
@@ -338,16 +338,16 @@ Partial Public Class frmWatchFolder
         ' time.
         SyncLock clsWorkerThread.SyncLockObj
             If (lstThreads.Items.Count > 0) Then
-                For i As Integer = 0 To 3 Step 1
+                For i As Integer = 0 To lstThreads.Items.Count - 1 Step 1
 
                     Dim item As ThreadItem = lstThreads.Items(i)
                     If (item.Worker.ThreadId = ThreadID) Then
 
                         item.Caption = "Thread " & ThreadID & ": " & strText
                         item.StartTime = Now.ToString
-                        ' Node i of the tree belongs to the thread item at list position i.
+                        ' Node ThreadID - 1 of the tree belongs to this thread.
                         ' UIUpdateFinish reads the word "idle" from this text.
-                        TreeGXThreads.Nodes(0).Nodes(i).Text = strText
+                        TreeGXThreads.Nodes(0).Nodes(ThreadID - 1).Text = strText
                         Exit For
                     End If
 
@@ -667,7 +667,9 @@ Partial Public Class frmWatchFolder
         If (btnStartThreads.Text = "Stop") Then
             btnStartThreads.Text = "Please Wait"
             btnStartThreads.Enabled = False
-            clsWorkerThread.files.Clear()
+            SyncLock clsWorkerThread.SyncLockObj
+                clsWorkerThread.files.Clear()
+            End SyncLock
             tmrCloseTimer.Enabled = True
         End If
     End Sub
