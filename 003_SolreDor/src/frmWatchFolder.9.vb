@@ -200,7 +200,7 @@ Partial Public Class frmWatchFolder
 
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
 
@@ -251,6 +251,7 @@ Partial Public Class frmWatchFolder
 
     Private Sub btnProcessFolder_Click(sender As Object, e As EventArgs) Handles btnProcessFolder.Click
 
+        If AdvTreeDocTypes.SelectedNode Is Nothing Then Exit Sub
         tsProgress.Show()
         CircularProgress1.Visible = True
         ModCCP.IRSession.ProcessFolder = True ' get files in folder and sort into doctype folders to be picked up by full collection.
