@@ -23,11 +23,13 @@ Public Class Form1
 
     Private Sub btnLoadCloudFiles_Click(sender As Object, e As EventArgs) Handles btnLoadCloudFiles.Click
 
-        Dim oForm As New frmLoadCloudFiles("source", "")
+        Using oForm As New frmLoadCloudFiles("source", "")
 
         If oForm.ShowDialog() = DialogResult.OK Then
             Dim sDownloadPath As String = Path.Combine(Path.GetTempPath(), "ComposerDownloads\")
         End If
+
+        End Using
 
     End Sub
     ''' <summary>
@@ -39,11 +41,13 @@ Public Class Form1
         SettingDatabaseFile = App_Path() & "EldaDorComposer.mdb"
         CurrentDoc.FileName = "c:\accounts\asamples\wellatix\wellatix2.pdf"
 
-        Dim oForm As New frmLoadCloudFiles("destination", CurrentDoc.FileName)
+        Using oForm As New frmLoadCloudFiles("destination", CurrentDoc.FileName)
 
         If oForm.ShowDialog() = DialogResult.OK Then
             Dim sDownloadPath As String = Path.Combine(Path.GetTempPath(), "ComposerDownloads\")
         End If
+
+        End Using
 
     End Sub
 
