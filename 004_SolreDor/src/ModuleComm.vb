@@ -165,7 +165,7 @@ Module ModuleComm
                 Directory.CreateDirectory(logfolder)
             End If
             Dim sw As StreamWriter = New StreamWriter(logfolder & "\" & logfile, True)
-            strText = Format(Now, "hhmmss") & ": " & strText
+            strText = Format(Now, "HHmmss") & ": " & strText
             sw.WriteLine(strText)
             sw.Close()
         Catch ex As Exception
@@ -408,7 +408,8 @@ Module ModuleComm
 
             End Using
 
-        Catch
+        Catch ex As Exception
+            WriteLog("SavetoRestURL: Upload failed: " & ex.Message)
             Return False
 
         End Try
@@ -437,9 +438,13 @@ Module ModuleComm
 
     Sub AppendFile(InName As String, OutName As String)
         Try
-            Dim myapi As GdPicture14.GdPicturePDF = New GdPicture14.GdPicturePDF
-            WriteLog("AppendFile", 3)
-            myapi.Merge2Documents(OutName, InName, OutName)
+            Using myapi As GdPicture14.GdPicturePDF = New GdPicture14.GdPicturePDF
+                WriteLog("AppendFile", 3)
+                Dim status As GdPictureStatus = myapi.Merge2Documents(OutName, InName, OutName)
+                If status <> GdPictureStatus.OK Then
+                    WriteLog("AppendFile: Merge failed with status " & status.ToString())
+                End If
+            End Using
         Catch ex As Exception
 
             '' permanently upset the PDF if error occurs over and over again. This will stop the pileup of multiple PDF's
