@@ -807,7 +807,7 @@ Module ModuleStartUp
             strPath = App_Path() & "settings\" & Indoctype & ".ini"
             If Not File.Exists(strPath) Then strPath = App_Path() & "settings\1dbarcodes.ini"
 
-            sval = GetINISetting(strPath, "CloudService", "Default")
+            sval = GetINISetting(strPath, "CloudServices", "Default")
             If Not IsNothing(sval) Then
                 If sval.Length > 0 Then
                     tempbar.DefaultCloudService = sval
@@ -913,7 +913,7 @@ Module ModuleStartUp
             If IsNumeric(sval) Then
                 tempbar.Confidencethreshold = CType(sval, Integer)
             End If
-            sval = GetINISetting(strPath, "Barcodes", "RejectOnNoFirstPageBardcode")
+            sval = GetINISetting(strPath, "Barcodes", "RejectOnFirstPageNoBarcode")
             If Not IsNothing(sval) And sval.Length > 0 Then
                 tempbar.RejectOnNoFirstPageBardcode = CType(sval, Boolean)
             End If
@@ -1064,11 +1064,11 @@ Module ModuleStartUp
             If Not IsNothing(sval) And sval.Length > 0 Then
                 tempbar.RemoveSecondSepPage = CType(sval, Boolean)
             End If
+            tempbar.TwoPagesExpected = False
             sval = GetINISetting(strPath, "Barcodes", "Expect2Pages")
             If Not IsNothing(sval) And sval.Length > 0 Then
                 tempbar.TwoPagesExpected = CType(sval, Boolean)
             End If
-            tempbar.TwoPagesExpected = False
             sval = GetINISetting(strPath, "Barcodes", "MinLength")
             If Not IsNothing(sval) And sval.Length > 0 Then
                 tempbar.MinLength = CType(sval, Integer)
@@ -1566,7 +1566,7 @@ Module ModuleStartUp
 
 
     Public Sub OALoadSettings(ByVal inProfile As String, iniFile As String)
-        Dim MyOCR As New OCRStructure
+        Dim MyOCR As OCRStructure = OCRSettings
         Dim sval As String
         Dim stempProps As New MiningDef
         ' With On Error Resume Next a failed statement is skipped and the program goes on with the
@@ -1618,11 +1618,11 @@ Module ModuleStartUp
         Dim tempSplitmode As Integer = CType(GetINISetting(iniFile, inProfile, "SplitMode"), Integer)
         If tempSplitmode = 3 Then stempProps.SplitFiles = True Else stempProps.SplitFiles = False
 
-        DocTypeProps.SplitEveryN = False
-        DocTypeProps.SplitCount = 1
+        tempbar.SplitEveryN = False
+        tempbar.SplitCount = 1
         If tempSplitmode = 2 Then
-            DocTypeProps.SplitEveryN = True
-            DocTypeProps.SplitCount = CType(GetINISetting(iniFile, inProfile, "PagesPerDoc"), Integer)
+            tempbar.SplitEveryN = True
+            tempbar.SplitCount = CType(GetINISetting(iniFile, inProfile, "PagesPerDoc"), Integer)
 
         End If
 
@@ -1750,15 +1750,15 @@ Module ModuleStartUp
         tempbar.SplitIfContains = CType(GetINISetting(iniFile, inProfile, "OnlySplitBCContains"), Boolean)
         tempbar.SplitOnCOntainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
         If LCase(GetINISetting(iniFile, inProfile, "SplitOnCommon")) = "true" Then
-            DocTypeProps.SplitOnCommon = True
+            tempbar.SplitOnCommon = True
         Else
-            DocTypeProps.SplitOnCommon = False
+            tempbar.SplitOnCommon = False
         End If
 
         If LCase(GetINISetting(iniFile, inProfile, "BookmarkSplits")) = "true" Then
-            DocTypeProps.BookmarkSplits = True
+            tempbar.BookmarkSplits = True
         Else
-            DocTypeProps.BookmarkSplits = False
+            tempbar.BookmarkSplits = False
         End If
 
         sval = GetINISetting(iniFile, inProfile, "LoggingLevel")
@@ -1770,6 +1770,7 @@ Module ModuleStartUp
         End If
 
         DocTypeProps = tempbar
+        OCRSettings = MyOCR
         Call WriteLOG(vbNewLine & "   LoadSettings Completed " & inProfile, 1)
         Exit Sub
         Err.Clear()
