@@ -91,6 +91,7 @@ Partial Public Class clsWorkerThread
                     SetGDROIFull() 'reset image ROI for cropping sub region
 
                     If inFields(x).zoneLocation.Length > 3 Then
+                        If ClonedImageID <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ClonedImageID)
                         ClonedImageID = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight)
                         _gdPictureImaging(_ThreadId).GetStat()
 
@@ -135,7 +136,7 @@ Partial Public Class clsWorkerThread
                                 Case 270
                                     _gdPictureImaging(_ThreadId).Rotate(ClonedImageID, RotateFlipType.Rotate90FlipNone)
                             End Select
-                            angleText = StartOCR(ClonedImageID, ZonePage, angleOCRLength, angleBestAngle, inFields(1).ocrChars)
+                            angleText = StartOCR(ClonedImageID, ZonePage, angleOCRLength, angleBestAngle, inFields(x).ocrChars)
 
                             'Set OCR Values to best result
                             'Test rotated text
@@ -219,6 +220,8 @@ Partial Public Class clsWorkerThread
             ReadOCRTessThreadMiningZones = True
         Catch ex As Exception
             ' Any exception returns False and leaves whatever threadPages already holds.
+            If ClonedImageID <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ClonedImageID)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             ReadOCRTessThreadMiningZones = False
         End Try
     End Function
@@ -312,29 +315,29 @@ Partial Public Class clsWorkerThread
                     'REGEX AREA
                     Dim imageW As Integer = _gdPictureImaging(_ThreadId).GetWidth(ImageID(_ThreadId))
                     Dim imageH As Integer = _gdPictureImaging(_ThreadId).GetHeight(ImageID(_ThreadId))
-                    ' These filters change the page image itself, not a clip, so a later zone on
-                    ' the same page is cut from an already processed image and dilation runs
-                    ' again. AdvSensitivity is a percent: 35 becomes 0.35.
+                    ' The threshold changes the page image itself, not a clip, so a later zone on
+                    ' the same page is cut from an already processed image. Dilation runs on the
+                    ' clip only. AdvSensitivity is a percent: 35 becomes 0.35.
                     If ModCCP.OCRSettings.OCRAdaptiveThreshold Then
                         _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(ImageID(_ThreadId), DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100,
                                 DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
                     End If
-                    If ModCCP.OCRSettings.OCRThickenCharacters Then
-                        _gdPictureImaging(_ThreadId).FxBitonalDilate4(ImageID(_ThreadId))
-                    End If
 
                     ClonedImageID(x) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), locZoneRightX, locZoneBottomY, locZoneWidth, locZoneHeight)
                     _gdPictureImaging(_ThreadId).GetStat()
+                    If ModCCP.OCRSettings.OCRThickenCharacters Then
+                        _gdPictureImaging(_ThreadId).FxBitonalDilate4(ClonedImageID(x))
+                    End If
 
                     _gdPictureImaging(_ThreadId).CopyToClipboard(ClonedImageID(x))
-                    OCRResult(x) = StartOCR(ClonedImageID(x), 1, pageOCRLength, bestAngle, inFields(1).ocrChars)
+                    OCRResult(x) = StartOCR(ClonedImageID(x), 1, pageOCRLength, bestAngle, inFields(x).ocrChars)
 
 
                     ' In VB a Nothing string equals "", so a Nothing result also triggers the
                     ' retry. CleanupResults then turns Nothing into "" before Length is read.
                     If OCRResult(x) = "" Then
                         'Try just entire area
-                        OCRResult(x) = StartOCR(ClonedImageID(x), x, pageOCRLength, bestAngle, inFields(1).ocrChars)
+                        OCRResult(x) = StartOCR(ClonedImageID(x), x, pageOCRLength, bestAngle, inFields(x).ocrChars)
                     End If
                     'Process Result Based on Result Type. 
                     OCRResult(x) = CleanupResults(OCRResult(x), DocTypePropsArray(ThreadId).SplitIfContains, DocTypePropsArray(ThreadId).SplitOnCOntainingString)
@@ -355,7 +358,7 @@ Partial Public Class clsWorkerThread
                             Case 270
                                 _gdPictureImaging(_ThreadId).Rotate(ClonedImageID(x), RotateFlipType.Rotate90FlipNone)
                         End Select
-                        angleText = StartOCR(ClonedImageID(x), x, angleOCRLength, angleBestAngle, inFields(1).ocrChars)
+                        angleText = StartOCR(ClonedImageID(x), x, angleOCRLength, angleBestAngle, inFields(x).ocrChars)
 
                         'Set OCR Values to best result
                         'Test rotated text
@@ -370,16 +373,16 @@ Partial Public Class clsWorkerThread
 
                 If zoneList(x).Length > 3 Then
                     ''START Regex
-                    If Not (inFields(1).RegexRule = "") Then
+                    If Not (inFields(x).RegexRule = "") Then
                         'Apply Page Specific Regex Rule to the Text Result
                         threadPages(x).OCRText = OCRResult(x)
                         ' Here the regex runs on text already cleaned to one line, unlike
                         ' ReadOCRTessThreadMiningZones, which applies it to the raw OCR text.
-                        OCRResult(x) = GetRegexExpression(inFields(1).RegexRule, OCRResult(x))
+                        OCRResult(x) = GetRegexExpression(inFields(x).RegexRule, OCRResult(x))
                     End If
 
                     'Remove "" results for zoned regxcontains item
-                    If (inFields(1).RegexRule <> "") And OCRResult(x).Length = 0 Then
+                    If (inFields(x).RegexRule <> "") And OCRResult(x).Length = 0 Then
                         ' -1 marks a regex miss, apart from 0 for no text. The pre-regex text kept
                         ' in OCRText above goes into the message.
                         tempOCRLength(x) = -1
@@ -417,6 +420,7 @@ Partial Public Class clsWorkerThread
                 'Release the Image
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ClonedImageID(x))
             Next
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
 
             '*NOTIFY FINAL RESULT FOR PAGE 
             x = 1
@@ -429,6 +433,7 @@ Partial Public Class clsWorkerThread
 
             ReadOCRTessThreadMiningZonesNEW = True
         Catch ex As Exception
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             ReadOCRTessThreadMiningZonesNEW = False
         End Try
     End Function
