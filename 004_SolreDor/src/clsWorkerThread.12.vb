@@ -131,6 +131,7 @@ Partial Public Class clsWorkerThread
                 inPDF.DrawRectangle(leftCoordinate, topCoordinate, regionWidth, regionheight, True, False)
             End If
         Catch ex As Exception
+            NotifyError("    PDFImageAddRedactRegion2: " & ex.Message)
         End Try
 
     End Sub
@@ -167,6 +168,7 @@ Partial Public Class clsWorkerThread
                 inPDF.DrawRectangle(leftCoordinate, topCoordinate, regionWidth, regionheight, True, False)
             End If
         Catch ex As Exception
+            NotifyError("    PDFImageAddRedactRegion: " & ex.Message)
         End Try
 
     End Sub
@@ -221,6 +223,7 @@ Partial Public Class clsWorkerThread
 
             ' Checks the result of the processing.
             lResult = frmProcessing.res
+            frmProcessing.Dispose()
 
             If lResult > &H70000000 Then
                 WriteThreadLog("Svr_SaveToFile" & lResult.ToString, 1)
@@ -267,6 +270,7 @@ Partial Public Class clsWorkerThread
 
         Catch ex As Exception
             DBAddException("NicomOSR", "OCRProcessing", "InitializeNicomSoft", ex.Message)
+            ModDB.NsOCR.Img_Unload(ModDB.ImgObj)
             Return False
         End Try
 
@@ -280,6 +284,16 @@ Partial Public Class clsWorkerThread
             ' Because CfgObj is set to 0 just above, the If below always runs, so every call
             ' builds a new engine and config and loads Config.dat relative to the current working
             ' directory.
+            If ModDB.NsOCR IsNot Nothing Then
+                If ModDB.SvrObj <> 0 Then
+                    ModDB.NsOCR.Svr_Destroy(ModDB.SvrObj)
+                    ModDB.SvrObj = 0
+                End If
+                If ModDB.ImgObj <> 0 Then ModDB.NsOCR.Img_Destroy(ModDB.ImgObj)
+                If ModDB.OcrObj <> 0 Then ModDB.NsOCR.Ocr_Destroy(ModDB.OcrObj)
+                If ModDB.CfgObj <> 0 Then ModDB.NsOCR.Cfg_Destroy(ModDB.CfgObj)
+                ModDB.NsOCR.Engine_Uninitialize()
+            End If
             ModDB.CfgObj = 0
             ModDB.ImgObj = 0
             If ModDB.CfgObj = 0 Then
