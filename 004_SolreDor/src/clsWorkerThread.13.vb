@@ -225,7 +225,7 @@ Partial Public Class clsWorkerThread
             Dim M As Integer
 
             If InStr(MainOCRSet, "%utctime", CompareMethod.Text) > 0 Then
-                FW3_HMS = Format(Now, "HH:mm:ss")
+                FW3_HMS = Format(Now.ToUniversalTime(), "HH:mm:ss")
                 MainOCRSet = Replace(MainOCRSet, "%utctime", FW3_HMS, 1, -1, CompareMethod.Text)
                 M = M + 1
             End If
@@ -277,17 +277,17 @@ Partial Public Class clsWorkerThread
                 BarArray = Split(inBarcode, "|")
                 For M = 0 To UBound(BarArray)
                     tmpFieldNames(M) = BarArray(M)
-                    If M >= 15 Then Exit For
+                    If M >= UBound(tmpFieldNames) Then Exit For
                 Next M
             End If
             If Trim(inFields) <> "" Then
                 ZoneArray = Split(inFields, "|")
                 For M = 0 To UBound(ZoneArray)
                     tmpFieldData(M) = ZoneArray(M)
-                    If M >= 15 Then Exit For
+                    If M >= UBound(tmpFieldData) Then Exit For
                 Next M
             End If
-            Bars = (M + 1).ToString
+            If Trim(inBarcode) <> "" Then Bars = (UBound(BarArray) + 1).ToString
 
             MainOCRSet = Replace(MainOCRSet, "%NumBarcodes", Bars, 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "[Barcode1]", tmpFieldNames(0), 1, -1, CompareMethod.Text)
@@ -313,6 +313,7 @@ Partial Public Class clsWorkerThread
             MainOCRSet = Replace(MainOCRSet, "%bar8", tmpFieldNames(7), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%bar9", tmpFieldNames(8), 1, -1, CompareMethod.Text)
 
+            MainOCRSet = Replace(MainOCRSet, "%Barcode10", tmpFieldNames(9), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%Barcode1", tmpFieldNames(0), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%Barcode2", tmpFieldNames(1), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%Barcode3", tmpFieldNames(2), 1, -1, CompareMethod.Text)
@@ -322,7 +323,6 @@ Partial Public Class clsWorkerThread
             MainOCRSet = Replace(MainOCRSet, "%Barcode7", tmpFieldNames(6), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%Barcode8", tmpFieldNames(7), 1, -1, CompareMethod.Text)
             MainOCRSet = Replace(MainOCRSet, "%Barcode9", tmpFieldNames(8), 1, -1, CompareMethod.Text)
-            MainOCRSet = Replace(MainOCRSet, "%Barcode10", tmpFieldNames(9), 1, -1, CompareMethod.Text)
 
 
             MainOCRSet = Replace(MainOCRSet, "%AllBarcodes", inBarcode, 1, -1, CompareMethod.Text)
@@ -410,7 +410,7 @@ Partial Public Class clsWorkerThread
 
     Public Function sendGmail(sendfile As String, txtemailTo As String, txtemailSubject As String, txtbody As String) As Boolean
         Try
-            Dim mail As New MailMessage()
+            Using mail As New MailMessage()
             Dim smtp As New SmtpClient("smtp.gmail.com") 'create object smtp of gmail
             mail.From = New MailAddress("info@sender.example") 'this message from
             mail.To.Add(txtemailTo) 'this msg sent to
@@ -433,6 +433,7 @@ Partial Public Class clsWorkerThread
             smtp.Send(mail)
             MessageBox.Show("mail Send")
             Return True
+            End Using
         Catch ex As Exception
             ' Failures here are not logged; the caller only sees False.
             Return False
@@ -449,7 +450,7 @@ Partial Public Class clsWorkerThread
         Try
             Dim programFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
 
-            Dim mail As New MailMessage()
+            Using mail As New MailMessage()
 
 
             If ModCCP.CurrentUser.EmailAddress = "" Then
@@ -500,7 +501,7 @@ Partial Public Class clsWorkerThread
             attachent2 = New System.Net.Mail.Attachment(ModCCP.App_Path() & "\productdatasheet.pdf")
             mail.Attachments.Add(attachent2)
 
-            Dim smtp As New SmtpClient()
+            Using smtp As New SmtpClient()
             smtp.UseDefaultCredentials = False
             'access key is the smtp api key
             smtp.Credentials = New Net.NetworkCredential("apikey", "YOUR_SENDGRID_API_KEY")
@@ -510,13 +511,15 @@ Partial Public Class clsWorkerThread
             smtp.EnableSsl = True
 
 
-            If blnEnableSSL = True Then
+            If blnEnableSSL = False Then
                 smtp.EnableSsl = False
             End If
             smtp.Send(mail)
             NotifyStatus("   File sent to " & sendto)
 
             Return True
+            End Using
+            End Using
 
 
         Catch ex As Exception
