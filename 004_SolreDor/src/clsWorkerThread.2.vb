@@ -153,12 +153,16 @@ Partial Public Class clsWorkerThread
                     Dim ThreadPDF As New GdPicturePDF
                     Select Case _ThreadId
                         Case 1
+                            ThreadPDF.Dispose()
                             ThreadPDF = New GdPicturePDF
                         Case 2
+                            ThreadPDF.Dispose()
                             ThreadPDF = New GdPicturePDF
                         Case 3
+                            ThreadPDF.Dispose()
                             ThreadPDF = New GdPicturePDF
                         Case 4
+                            ThreadPDF.Dispose()
                             ThreadPDF = New GdPicturePDF
 
                     End Select
@@ -191,15 +195,18 @@ Partial Public Class clsWorkerThread
                             End If
 
 
-                            NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & IRSession.PDFColor & " Grey:" & IRSession.PDFColor)
-                            batch.LastSteps &= "PDF2TIF,"
-                            imageCount = ConvertPDF2TIF(ThreadPDF, batch, False, ProgressBar1, Label1, documentType, ErrMsg)
-                            ' A PDF that renders to no pages is treated as a failed conversion.
-                            If imageCount = 0 Then
-                                ModDB.DBAddException(batch.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & ErrMsg)
-                                RejectFile(batch, fileSrc, Qreason, "Docx File could not convert to PDF")
-                                NotifyError(batch.GUIID.ToString & " PDF2TIF - no pages produced")
-                                ReleaseOK = False
+                            If ReleaseOK = True Then
+                                NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & IRSession.PDFColor & " Grey:" & IRSession.PDFGreyscale)
+                                batch.LastSteps &= "PDF2TIF,"
+                                imageCount = ConvertPDF2TIF(ThreadPDF, batch, False, ProgressBar1, Label1, documentType, ErrMsg)
+                                batch.PageCount = imageCount
+                                ' A PDF that renders to no pages is treated as a failed conversion.
+                                If imageCount = 0 Then
+                                    ModDB.DBAddException(batch.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & ErrMsg)
+                                    RejectFile(batch, fileSrc, Qreason, "Docx File could not convert to PDF")
+                                    NotifyError(batch.GUIID.ToString & " PDF2TIF - no pages produced")
+                                    ReleaseOK = False
+                                End If
                             End If
                             ModDB.dbUpdateDocumentType(batch.GUIID, documentType, imageCount)
 
@@ -274,13 +281,17 @@ Partial Public Class clsWorkerThread
 
                     End Select
 
+                    GDPic.Dispose()
+                    GDPDF.Dispose()
+                    ThreadPDF.Dispose()
+
                     ' Counted after conversion whether it worked or not; a value above 0 makes the
                     ' next pass report "ReProcessing".
                     batch.ProcessCount += 1
 
                     If ReleaseOK = True Then
-                        ReleaseFolder = MiningProps(_ThreadId).FileRenameString
-                        ReleaseFileName = MiningProps(_ThreadId).FolderString
+                        ReleaseFolder = MiningProps(_ThreadId).FolderString
+                        ReleaseFileName = MiningProps(_ThreadId).FileRenameString
 
                         DocValues = ""
                         Dim ocrText As String = ""
@@ -392,6 +403,7 @@ Partial Public Class clsWorkerThread
                                         Else
                                             NotifyStatus("   File Rejected:" & mIndexFile.strMsgboxTemp)
                                             QAFile(batch.GUIID, batch.sourcefile, strMsgboxTemp, ExtractCount)
+                                            Continue Do
                                         End If
 
 
@@ -406,6 +418,7 @@ Partial Public Class clsWorkerThread
                                         Else
                                             NotifyStatus("   File Rejected:" & mIndexFile.strMsgboxTemp)
                                             QAFile(batch.GUIID, batch.sourcefile, strMsgboxTemp, ExtractCount)
+                                            Continue Do
                                         End If
                                     ElseIf DocTypePropsArray(_ThreadId).BookmarkSplits = True Then
                                         ' release with bookmarks
@@ -416,6 +429,7 @@ Partial Public Class clsWorkerThread
                                         Else
                                             NotifyStatus("   File Rejected:" & mIndexFile.strMsgboxTemp)
                                             QAFile(batch.GUIID, batch.sourcefile, strMsgboxTemp, ExtractCount)
+                                            Continue Do
                                         End If
                                     Else
                                         'release files(s)
@@ -498,6 +512,7 @@ Partial Public Class clsWorkerThread
                                 NotifyStatus("   " & icrMsg)
                                 QAFile(batch.GUIID, batch.sourcefile, icrMsg, 0)
                                 NotifyQA("Issues")
+                                Continue Do
 
                             Else
 
@@ -511,7 +526,11 @@ Partial Public Class clsWorkerThread
                                     'release files
 
                                     If MiningProps(_ThreadId).SplitFiles Then
-                                        SplitandRelease(batch, ModCCP.CurrentUser.EmailAddress)
+                                        If SplitandRelease(batch, ModCCP.CurrentUser.EmailAddress) = False Then
+                                            NotifyStatus("   File Rejected:" & mIndexFile.strMsgboxTemp)
+                                            QAFile(batch.GUIID, batch.sourcefile, strMsgboxTemp, ExtractCount)
+                                            Continue Do
+                                        End If
                                         ' A split release counts every page as an extraction.
                                         ExtractCount += imageCount
                                         DeleteSourceFile(batch)
@@ -519,11 +538,16 @@ Partial Public Class clsWorkerThread
                                     Else
                                         ExtractCount += 1
 
-                                        Dim tmpFile As String = Temp_Path() & Path.GetFileNameWithoutExtension(batch.ImageFile) & ".pdf"
+                                        Dim tmpFile As String = Path.Combine(Temp_Path, batch.GUIID & ".pdf")
                                         Thread.Sleep(500)
-                                        ConvertImage2PDF(batch.ImageFile, tmpFile, imageCount)
+                                        Dim released As Boolean = ConvertImage2PDF(batch.ImageFile, tmpFile, imageCount)
                                         Thread.Sleep(500)
-                                        ReleaseFile(batch, tmpFile, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released Then released = ReleaseFile(batch, tmpFile, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released = False Then
+                                            NotifyStatus("   File Rejected: could not release " & Path.GetFileName(tmpFile))
+                                            QAFile(batch.GUIID, batch.sourcefile, "Text mined file could not be released", ExtractCount)
+                                            Continue Do
+                                        End If
 
                                         batch.Success = True
                                     End If
@@ -543,8 +567,8 @@ Partial Public Class clsWorkerThread
 
                             End If
 
-                            ' Also reached after a low-confidence QA hand-off, so the source is
-                            ' deleted in that case too.
+                            ' Reached only after a text-mined release; low-confidence QA hand-offs
+                            ' leave the loop before this point.
                             DeleteSourceFile(batch)
 
                         End If
