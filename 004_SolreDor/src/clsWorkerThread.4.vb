@@ -86,7 +86,7 @@ Partial Public Class clsWorkerThread
                             ' With image extraction on, the page's first image is used as it is.
                             ' Otherwise the page is rendered at the session DPI.
                             If _extractimages Then
-                                If oGdPDF.GetEmbeddedFileCount > 1 Then
+                                If oGdPDF.GetPageImageCount > 1 Then
                                     NotifyStatus("Warning: More than 1 image found on page " & thisPage.ToString)
                                 End If
                                 object_PDFImage = oGdPDF.ExtractPageImage(1)
@@ -430,12 +430,12 @@ BailOut:
 
                     gdPicture.ReleaseGdPictureImage(thisDoc)
 
-                    inDocItem.ImageFile = newImageFilePath
-
                     If imageCounter <> pageCount Then
                         NotifyError("   ***Error: PDF Rendering page count " & imageCounter.ToString & " does not match inbound page count " & pageCount.ToString)
                         newImageFilePath = ""
                     End If
+
+                    inDocItem.ImageFile = newImageFilePath
                 Else
                     NotifyStatus("   Can't open TIF file: " & filetoProcess & vbCrLf & " " & gdPicture.GetStat().ToString)
 
@@ -716,7 +716,7 @@ BailOut:
                                     RejectFile(inDocument, localpath, rejectFilename, ErrorName)
                                     NotifyStatus("   " & ErrorName)
                                 End If
-                            ElseIf lastpagebarcodes.ToLower.StartsWith("nobarcodes") Then
+                            ElseIf lastpagebarcodes IsNot Nothing AndAlso lastpagebarcodes.ToLower.StartsWith("nobarcodes") Then
                                 ErrorName = "No barcode found on first page "
 
 
