@@ -262,9 +262,15 @@ namespace CloudStorage {
 						available = Source.ReadBuffer(chunk);
 					}
 					ReportProgress();
-					// Input that ends part way through an 8-symbol group drops that group.
-					if (!(available > 0))
-						return;
+					// Input that ends part way through an 8-symbol group has the group filled
+					// with 99 so its bytes are still written.
+					if (!(available > 0)) {
+						if (filled == 0)
+							return;
+						while (filled < 8)
+							group[filled++] = 99;
+						break;
+					}
 					ch = chunk[position++];
 					if (ch < base32DecodeLength / 2 && base32Decode[ch + offset] >= 0)
 						group[filled++] = base32Decode[offset + ch];
@@ -301,6 +307,8 @@ namespace CloudStorage {
 					OutputStream.WriteLowByte(((group[6] << 5) | group[7]) & 0xff);
 					break;
 				}
+				if (!(available > 0))
+					return;
 			}
 		}
 		internal async Task DecodeBase32Async() {

@@ -1634,7 +1634,12 @@ namespace CloudStorage
 
                     if (bufferLength <= 0)
                     {
-                        return;
+                        if (groupIndex == 0)
+                        {
+                            return;
+                        }
+                        while (groupIndex < 8) group[groupIndex++] = 99;
+                        break;
                     }
                     
                     ch = buffer[bufferPos++];
@@ -1675,6 +1680,10 @@ namespace CloudStorage
                         output.Write(((group[4] << 7) | (group[5] << 2) | (group[6] >> 3)) & 0xff);
                         output.Write(((group[6] << 5) | group[7]) & 0xff);
                         break;
+                }
+                if (bufferLength <= 0)
+                {
+                    return;
                 }
             }
         }
