@@ -38,6 +38,18 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // Base32 (13) without its '=' padding: the short last group still gives its bytes.
+    [Fact]
+    public async Task UnpaddedBase32DecodesItsLastGroup() {
+      foreach (bool async in new[] { false, true }) {
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(13);
+        codec.SetInputBytes(Encoding.ASCII.GetBytes("MZXW6YTBOI"));
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal("foobar", Encoding.ASCII.GetString(codec.GetOutputBytes()));
+      }
+    }
+
     // Base64 (1) decodes while other threads make codecs, as each HTTP request does.
     [Fact]
     public void DecodingIsUndisturbedByCodecsMadeOnOtherThreads() {
