@@ -540,6 +540,13 @@ namespace CloudStorage {
 					}
 					int read = Source.ReadUpTo(this.LineBuffer, 63 - BeginLine, BeginLine);
 					ReportProgress();
+					// A short read is followed by more reads until the window is full or the
+					// input ends, so no stale bytes are left in it.
+					while (read > 0 && read < BeginLine) {
+						BeginLine -= read;
+						read = Source.ReadUpTo(this.LineBuffer, 63 - BeginLine, BeginLine);
+						ReportProgress();
+					}
 					// The first empty read does not stop decoding, because bytes still in the
 					// window may hold one more line. The second empty read does.
 					if (!(read > 0)) {

@@ -257,16 +257,17 @@ namespace CloudStorage
         private string ReadChunk(int aa, int ab)
         {
             Array.Copy(this.LineBuffer, aa, this.LineBuffer, 0, ab);
-            int ad = Source.Read(this.LineBuffer, ab, 63 - ab);
-            if (ad == -1) ad = 0;
+            // A short read is followed by more reads until the window is full or the input ends.
+            int ad = 0, read;
+            while (ab + ad < 63 && (read = Source.Read(this.LineBuffer, ab + ad, 63 - ab - ad)) > 0) ad += read;
             return StringUtil2.GetString(this.LineBuffer, 0, ad + ab);
         }
 
         private async Task<string> ReadChunkAsync(int aa, int ab)
         {
             Array.Copy(this.LineBuffer, aa, this.LineBuffer, 0, ab);
-            int ad = await Source.ReadAsync(this.LineBuffer, ab, 63 - ab);
-            if (ad == -1) ad = 0;
+            int ad = 0, read;
+            while (ab + ad < 63 && (read = await Source.ReadAsync(this.LineBuffer, ab + ad, 63 - ab - ad)) > 0) ad += read;
             return StringUtil2.GetString(this.LineBuffer, 0, ad + ab);
         }
 
@@ -290,8 +291,9 @@ namespace CloudStorage
                             }
                             else
                             {
-                                ah = this.ReadChunk(ah.Length - 5, 5);
-                                if (ah.Length == 5)
+                                int keep = Math.Min(ah.Length, 5);
+                                ah = this.ReadChunk(ah.Length - keep, keep);
+                                if (ah.Length == keep)
                                 {
                                     throw new ApiException(1, "Protocol error.");
                                 }
@@ -310,7 +312,12 @@ namespace CloudStorage
                             }
                             else
                             {
-                                af = 1;
+                                ad = ah.Length;
+                                ah = this.ReadChunk(0, ad);
+                                if (ah.Length == ad)
+                                {
+                                    throw new ApiException(1, "Protocol error.");
+                                }
                             }
                             break;
                         }
@@ -371,8 +378,9 @@ namespace CloudStorage
                             }
                             else
                             {
-                                ah = await this.ReadChunkAsync(ah.Length - 5, 5);
-                                if (ah.Length == 5)
+                                int keep = Math.Min(ah.Length, 5);
+                                ah = await this.ReadChunkAsync(ah.Length - keep, keep);
+                                if (ah.Length == keep)
                                 {
                                     throw new ApiException(1, "Protocol error.");
                                 }
@@ -391,7 +399,12 @@ namespace CloudStorage
                             }
                             else
                             {
-                                af = 1;
+                                ad = ah.Length;
+                                ah = await this.ReadChunkAsync(0, ad);
+                                if (ah.Length == ad)
+                                {
+                                    throw new ApiException(1, "Protocol error.");
+                                }
                             }
                             break;
                         }

@@ -392,10 +392,11 @@ namespace CloudStorage
         string ReadHeaderChunk(int start, int length)
         {
             ArrayUtil.C(readBuffer, start, readBuffer, 0, length);
-            int read = input.Read(readBuffer, length, 63 - length);
-            if (read == -1)
+            // A short read is followed by more reads until the window is full or the input ends.
+            int read = 0, count;
+            while (length + read < 63 && (count = input.Read(readBuffer, length + read, 63 - length - read)) > 0)
             {
-                read = 0;
+                read += count;
             }
             return ByteArrayHelper.jI(readBuffer, 0, read + length);
         }
@@ -420,8 +421,9 @@ namespace CloudStorage
                         }
                         else
                         {
-                            text = ReadHeaderChunk(text.Length - 5, 5);                            
-                            if (text.Length == 5)
+                            int keep = Math.Min(text.Length, 5);
+                            text = ReadHeaderChunk(text.Length - keep, keep);
+                            if (text.Length == keep)
                             {
                                 throw new ServiceException(1, "Protocol error.");
                             }
@@ -439,7 +441,12 @@ namespace CloudStorage
                         }
                         else
                         {
-                            state = 1;
+                            rest = text.Length;
+                            text = ReadHeaderChunk(0, rest);
+                            if (text.Length == rest)
+                            {
+                                throw new ServiceException(1, "Protocol error.");
+                            }
                         }
                         break;
 
@@ -1909,6 +1916,12 @@ namespace CloudStorage
 
                     int read = input.Read(readBuffer, 63 - blockPosition, blockPosition);
                     UpdateProgress();
+                    while (read > 0 && read < blockPosition)
+                    {
+                        blockPosition -= read;
+                        read = input.Read(readBuffer, 63 - blockPosition, blockPosition);
+                        UpdateProgress();
+                    }
                     if (read <= 0)
                     {
                         if (lastLine) {
