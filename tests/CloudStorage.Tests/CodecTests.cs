@@ -50,6 +50,34 @@ namespace CloudStorage.Tests {
       }
     }
 
+    // A source that gives at most two bytes a read, as a network stream may.
+    sealed class ShortReads : ByteArraySource {
+      public ShortReads(byte[] data) : base(data) { }
+      public override int Read(byte[] buffer, int offset, int count) { return base.Read(buffer, offset, System.Math.Min(count, 2)); }
+    }
+
+    // Uuencode (0) read in short pieces: the header is found and every line decodes.
+    [Fact]
+    public async Task UuencodeDecodesInputThatComesInShortReads() {
+      string text = Text(true);
+      foreach (bool async in new[] { false, true }) {
+        string file = Path.GetFullPath("codecshort" + async + ".txt");
+        File.Delete(file);
+        var codec = new CodecOptions(null, null);
+        codec.SetFormatCode(0);
+        codec.gwn = file;
+        codec.SetDecodedOutput(Encoding.UTF8.GetBytes(text));
+        codec.RunMode(2);
+        byte[] encoded = codec.GetInputBytes();
+        codec = new CodecOptions(null, null);
+        codec.SetFormatCode(0);
+        codec.gws = new ShortReads(encoded);
+        if (async) await codec.RunModeAsync(1); else codec.RunMode(1);
+        Assert.Equal(text, File.ReadAllText(file));
+        File.Delete(file);
+      }
+    }
+
     // Base64 (1) decodes while other threads make codecs, as each HTTP request does.
     [Fact]
     public void DecodingIsUndisturbedByCodecsMadeOnOtherThreads() {
