@@ -1243,7 +1243,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // A list call continues from a stored token only if it is the same kind of list as the
     // previous call. Mode 2 uses fileVersionToken; modes 0 and 1 use fileListToken. Switching mode
     // starts from the beginning.
-    bool continuing = lastListMode == mode && (!(mode != 2 || fileVersionToken.Length() <= 0) || this.fileListToken.Length() > 0);
+    bool continuing = lastListMode == mode && (!(mode != 2 || fileVersionToken.Length() <= 0) || (mode != 2 && this.fileListToken.Length() > 0));
 
     // The account's allowed prefix is used as the default name prefix, but only when the caller
     // has not set one.
