@@ -29,16 +29,25 @@ namespace CloudStorage
                     }
                 }
                 // With signature algorithms in play, the two-byte code from the peer overrides any
-                // default chosen above. 513, 1025 and 1537 map to SHA1, SHA256 and SHA512.
-                if (hashCode == 513)
+                // default chosen above. Its high byte is the hash (2 = SHA1 up to 6 = SHA512) for
+                // any signature byte.
+                if ((hashCode >> 8) == 2)
                 {
                     hashAlgorithm = "SHA1";
                 }
-                else if (hashCode == 1025)
+                else if ((hashCode >> 8) == 3)
+                {
+                    hashAlgorithm = "SHA224";
+                }
+                else if ((hashCode >> 8) == 4)
                 {
                     hashAlgorithm = "SHA256";
                 }
-                else if (hashCode == 1537)
+                else if ((hashCode >> 8) == 5)
+                {
+                    hashAlgorithm = "SHA384";
+                }
+                else if ((hashCode >> 8) == 6)
                 {
                     hashAlgorithm = "SHA512";
                 }
