@@ -93,5 +93,35 @@ namespace CloudStorage.Tests {
         Directory.Delete(dir, true);
       }
     }
+
+    // A DHE key exchange whose parameters the server signs with RSA and SHA-384: the client verifies it with
+    // the hash the scheme names and the handshake completes.
+    [Fact]
+    public async Task HandshakeWithDheParametersSignedWithSha384() {
+      string dir = Path.Combine(Path.GetTempPath(), "c18tls-" + Guid.NewGuid().ToString("N"));
+      CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost,IP:127.0.0.1");
+      var listener = new TcpListener(IPAddress.Loopback, 0);
+      listener.Start();
+      int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+      listener.Stop();
+      var server = Process.Start(new ProcessStartInfo("openssl", "s_server -accept 127.0.0.1:" + port + " -cert cert.pem -key key.pem -tls1_2 -cipher DHE-RSA-AES128-GCM-SHA256 -sigalgs RSA+SHA384 -rev -quiet") {
+        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true });
+      try {
+        server.OutputDataReceived += (s, e) => { };
+        server.ErrorDataReceived += (s, e) => { };
+        server.BeginOutputReadLine();
+        server.BeginErrorReadLine();
+        for (int i = 0; i < 50; i++) { try { using (var probe = new TcpClient()) { probe.Connect(IPAddress.Loopback, port); break; } } catch (SocketException) { Thread.Sleep(100); } }
+
+        SocketSink sink = await Connect(port, File.ReadAllText(Path.Combine(dir, "cert.pem")));
+        Assert.True(sink.Handshake.Task.Status == TaskStatus.RanToCompletion, sink.Handshake.Task.Exception?.ToString());
+        Assert.Equal("slt olleh\n", sink.Text());
+        sink.Connection.Close();
+      } finally {
+        if (!server.HasExited) server.Kill();
+        server.WaitForExit(5000);
+        Directory.Delete(dir, true);
+      }
+    }
   }
 }
