@@ -1998,7 +1998,7 @@ namespace CloudStorage {
                       state = 8;
                     }
                     else {
-                      state = 5;
+                      state = 3;
                     }
                   }
                   break;
@@ -2089,6 +2089,11 @@ namespace CloudStorage {
               while (true) {
                 bool isClose = ch == '>';
                 if (ch == '&') {
+                  if (!attributeValueBuffered) {
+                    attributeValueBuffered = true;
+                    attributeValue.SetLength(0);
+                  }
+                  tokenEnd = position - 1;
                   state = 15;
                   entityStart = position;
                   break;
@@ -2633,7 +2638,7 @@ namespace CloudStorage {
                       state = 8;
                     }
                     else {
-                      state = 5;
+                      state = 3;
                     }
                   }
                   break;
@@ -2718,6 +2723,11 @@ namespace CloudStorage {
               while (true) {
                 bool isClose = ch == '>';
                 if (ch == '&') {
+                  if (!attributeValueBuffered) {
+                    attributeValueBuffered = true;
+                    attributeValue.SetLength(0);
+                  }
+                  tokenEnd = position - 1;
                   state = 15;
                   entityStart = position;
                   break;
