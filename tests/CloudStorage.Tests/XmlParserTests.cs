@@ -49,6 +49,30 @@ namespace CloudStorage.Tests {
       Assert.Equal(206, error.GetCode());
     }
 
+    // A valueless attribute right before "/>" is one attribute, and an unquoted value keeps its text around an entity.
+    const string Tags = "<r><a b/><c v=x&amp;y></c></r>";
+
+    [Fact]
+    public async Task ReadsValuelessAndUnquotedEntityAttributes() {
+      var parser = await Parse(Tags);
+      parser.jz("/r/a");
+      Assert.Equal(1, parser.iH().Count);
+      parser.jz("/r/c");
+      Assert.Equal("x&y", parser.jR("v"));
+    }
+
+    [Fact]
+    public void SyncReaderReadsValuelessAndUnquotedEntityAttributes() {
+      var reader = new MarkupReader(null, null);
+      reader.ResetParser();
+      reader.SetBuildTree(true);
+      reader.AppendText(Tags);
+      reader.ValidateXPath("/r/a");
+      Assert.Equal(1, reader.GetCurrentAttributes().Count);
+      reader.ValidateXPath("/r/c");
+      Assert.Equal("x&y", reader.GetAttribute("v"));
+    }
+
     static void ChildCount(XmlTextParser parser, string xpath, int children) {
       parser.jz(xpath);
       Assert.Equal(children, parser.iQ());
