@@ -39,7 +39,10 @@ namespace CloudStorage.Tests {
         sharefile.ItemData = "";
         sharefile.DownloadFile(id).GetAwaiter().GetResult();
         Assert.Equal("page 1 of batch 7", sharefile.ItemData);
-        Assert.Equal(404, Assert.Throws<CloudStorageSharefileException>(() => sharefile.DownloadFile("fimissing").GetAwaiter().GetResult()).Code);
+        var missing = Assert.Throws<CloudStorageSharefileException>(() => sharefile.DownloadFile("fimissing").GetAwaiter().GetResult());
+        Assert.Equal(404, missing.Code);
+        // A JSON error answer gives "code:message".
+        Assert.StartsWith("404:", missing.Message);
       } finally {
         Environment.SetEnvironmentVariable("CloudStorageShareFileURL", null);
         server.Kill();
