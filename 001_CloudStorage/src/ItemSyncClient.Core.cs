@@ -352,8 +352,7 @@ AddHeaderIfValue("type", userListType.GetText());
  }
  /// <summary>
  /// Builds the JSON body for a share by hand. Type 0 lists items and any other value is treated as
- /// a request; forEmail selects the send-by-email shape. Text values are inserted without escaping,
- /// so quotes or backslashes in them change the JSON.
+ /// a request; forEmail selects the send-by-email shape. Subject, body and title are escaped.
  /// </summary>
  private void BuildShareBody(int shareType, bool forEmail, LinkOptionsData options) {
   shareBody.Reset();
@@ -404,15 +403,15 @@ AddHeaderIfValue("type", userListType.GetText());
       }
     }
     shareBody.Append("\"Subject\":\"");
-    shareBody.Append(subject.GetText());
+    shareBody.Append(EscapeJson(subject.GetText()));
     shareBody.Append("\",\r\n\"Body\":\"");
-    shareBody.Append(messageBody.GetText());
+    shareBody.Append(EscapeJson(messageBody.GetText()));
     shareBody.Append("\",\r\n");
   }
   // Title and expiration appear only when set, so the server defaults stay in force.
   if (GetLength(options.S()) != 0) {
    shareBody.Append("\"Title\":\"");
-   shareBody.Append(options.S());
+   shareBody.Append(EscapeJson(options.S()));
    shareBody.Append("\",\r\n");
   }
   if (GetLength(options.r()) != 0) {
