@@ -1194,7 +1194,7 @@ switch(operation){
 case 2:
 body.Append("{\r\n");
 body.Append("\"name\":\"");
-body.Append(folderName.ToText());
+body.Append(EscapeJson(folderName.ToText()));
 body.Append("\"\r\n}");
 SetRequestBody(JsonEncoder.ToBytes(body.ToText()));
 break;
@@ -1220,9 +1220,9 @@ case 4:
 item=FindItem(itemId.ToText());
 body.Append("{\r\n");
 body.Append("\"Name\":\"");
-body.Append(item.GetName());
+body.Append(EscapeJson(item.GetName()));
 body.Append("\",\r\n\"Description\":\"");
-body.Append(item.GetDescription());
+body.Append(EscapeJson(item.GetDescription()));
 body.Append("\",\r\n\"ExpirationDate\":\"");
 body.Append(item.GetExpirationDate());
 body.Append("\",\r\n\"Parent\":{\r\n \"Id\":\"");
@@ -1254,7 +1254,7 @@ case 12:
 link=FindLink(linkId.ToText());
 body.Append("{\r\n");
 body.Append("\"Title\":\"");
-body.Append(link.GetTitle());
+body.Append(EscapeJson(link.GetTitle()));
 body.Append("\",\r\n\"ShareAccessLevel\":\"");
 body.AppendNumber(link.GetAccessLevel());
 body.Append("\",\r\n\"ExpirationDate\":\"");
@@ -1303,7 +1303,7 @@ body.Append("{\r\n");
 // one.
 if(fileName.Length()>0){
 body.Append("\"Name\":\"");
-body.Append(fileName.ToText());
+body.Append(EscapeJson(fileName.ToText()));
 body.Append("\",");
 }
 body.Append("\r\n\"Parent\":{\r\n \"Id\":\"");
