@@ -245,12 +245,15 @@ namespace nsoftware.async.CloudStorage {
     /// </summary>
     private void InvokeEvent(System.Delegate onEventDelegate, object onEventArgs) { lock (syncObj) {
       bool finished = false;
+      Exception handlerError = null;
       invoker.Post(new System.Threading.SendOrPostCallback(delegate(object state) {
         try {
           onEventDelegate.DynamicInvoke(new object[] { this, onEventArgs });
+        } catch (Exception ex) {
+          handlerError = ex;
         } finally {
           // Set in finally so the waiting loop ends even when the handler throws. The exception
-          // then surfaces on the context's thread, not inside the caller's try block.
+          // is rethrown below, inside the caller's try block.
           finished = true;
         }
       }), null);
@@ -259,6 +262,7 @@ namespace nsoftware.async.CloudStorage {
       while (!finished) {
         global::CloudStorage.CollectionUtil.n(syncObj, 10);
       }
+      if (handlerError != null) throw handlerError;
     }}
 
     /// <summary>
