@@ -977,10 +977,11 @@ namespace CloudStorage {
 								}
 							}
 
-							// When validation failed, the chain is retried against the configured
-							// trusted CA certificates. The first chain entry is the end-entity
-							// certificate and the rest are offered as issuers.
-							if (rc != 0 && !StringUtil2.IsNullOrEmpty(this.trustedCaCertificates)) {
+							// When the chain failed for an untrusted root, it is retried against the
+							// configured trusted CA certificates, with the host name and revocation
+							// still checked. The first chain entry is the end-entity certificate and
+							// the rest are offered as issuers.
+							if ((rc == unchecked((int)0x800B0109) || rc == unchecked((int)0x800B010A)) && !StringUtil2.IsNullOrEmpty(this.trustedCaCertificates)) {
 								string[] chainCerts = ChainValidator.SplitCertificates(chain);
 
 								CertificateHandle cert = new CertificateHandle(7, chainCerts[0], "", "*");
@@ -994,9 +995,11 @@ namespace CloudStorage {
 								string[] result = new string[1];
 								string[] errMsg = new string[1];
 
-								uint retStatus = ChainValidator.Verify(cert, issuerList, this.trustedCaCertificates, "", 0, "", "", result, errMsg, 0);
+								uint retStatus = ChainValidator.Verify(cert, issuerList, this.trustedCaCertificates, "", 0, "", "", result, errMsg, verificationOptions.GetCheckFlags());
+								bool nameOk = bIsServer || (this.chainPolicyFlags & 0x80000000L) != 0 || StringUtil2.IsNullOrEmpty(targetName) ||
+									HostNameMatcher.MatchesName(cert.GetSubject(), targetName) || HostNameMatcher.MatchesAnyName(cert.GetSubjectAltNames(), targetName);
 
-								if (retStatus == 0) {
+								if (retStatus == 0 && nameOk) {
 									eventHandler.FireSSLStatus("Verified certificate chain with trusted CA certificates successfully");
 
 									rc = 0;
