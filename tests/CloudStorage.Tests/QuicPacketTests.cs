@@ -78,5 +78,15 @@ namespace CloudStorage.Tests {
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
       Assert.Equal(2, frames.Count);
     }
+
+    // An ACK frame with ECN counts (type 3: largest 5, delay 0, no extra ranges, first range 2, counts 1 2 3)
+    // followed by a PING: the counts belong to the ACK, and the PING is the next frame.
+    [Fact]
+    public void AckWithEcnCountsIsReadWhole() {
+      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.Vx("030500000201020301"));
+      Assert.Equal(2, frames.Count);
+      Assert.Equal(5L, ((AckFrame2)frames[0]).GetLargestAcked());
+      Assert.IsType<PingFrame3>(frames[1]);
+    }
   }
 }
