@@ -88,5 +88,16 @@ namespace CloudStorage.Tests {
       Assert.Equal(5L, ((AckFrame2)frames[0]).GetLargestAcked());
       Assert.IsType<PingFrame3>(frames[1]);
     }
+
+    // A delayed ACK (ACK needed, not queued, timer set) waits while its timer runs and goes out once the timer has expired.
+    [Fact]
+    public void DelayedAckWaitsForItsTimer() {
+      AckState state = new AckState(new ReceiveManager(new QuicConnection(null, null, null)));
+      state.ackNeeded = true;
+      state.ackTimerDeadline = MonotonicClock.NowMilliseconds() + 600000;
+      Assert.Null(state.BuildAckFrame(true));
+      state.ackTimerDeadline = 1;
+      Assert.NotNull(state.BuildAckFrame(true));
+    }
   }
 }
