@@ -600,11 +600,7 @@ namespace CloudStorage
             }
             else if (packet is RetryPacket)
             {
-                // A Retry restarts ack tracking with a fresh tracker, which resets packet
-                // numbering for the new attempt.
-                ackTracker = new SendManager(this);
                 RetryPacket retry = (RetryPacket)packet;
-                connectionIds.U(((LongHeaderPacket)retry).v());
                 // Only the first Retry, while state is 1, is honoured; later ones are reported and
                 // dropped.
                 if (!(state == 1))
@@ -612,6 +608,10 @@ namespace CloudStorage
                     RaiseError(1002, "Ignore duplicated RETRY packet.");
                     return;
                 }
+                // A Retry restarts ack tracking with a fresh tracker, which resets packet
+                // numbering for the new attempt.
+                ackTracker = new SendManager(this);
+                connectionIds.U(((LongHeaderPacket)retry).v());
 
                 byte[] retryToken = retry.C();
                 byte[] integrityTag = retry.v();
@@ -1714,10 +1714,16 @@ namespace CloudStorage
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
                             QuicStream stream = streams.q(streamFrame.StreamId);
-                            // The stream is assumed to still exist; a lost frame for a removed
-                            // stream would make stream null here.
-                            stream.r(streamFrame);
-                            ScheduleStream(stream);
+                            // A lost frame of a stream that was closed or reset is dropped.
+                            if (stream != null)
+                            {
+                                stream.r(streamFrame);
+                                ScheduleStream(stream);
+                            }
+                            else
+                            {
+                                LogVerbose("Discard lost Stream frame: " + streamFrame);
+                            }
                         }
                         else
                         {
