@@ -93,9 +93,9 @@ Partial Public Class frmMain
                     inTextMined += inBarcodes
                 End If
 
-                ' The header is written on every call, so an appended batch or daily file gets one
-                ' header line per record unless RemoveCSVHeader is set.
-                If DocTypeProps.RemoveCSVHeader = False Then
+                ' Unless RemoveCSVHeader is set, the header is written only while the file is
+                ' still empty.
+                If DocTypeProps.RemoveCSVHeader = False AndAlso filewriter.BaseStream.Length = 0 Then
                     filewriter.WriteLine(CSVHeaderString)
                 End If
 
@@ -126,14 +126,14 @@ Partial Public Class frmMain
 
                 ' CreateText replaces any existing file, so in batch or daily mode each call
                 ' overwrites the previous document's XML.
-                Dim filewriter1 As StreamWriter = File.CreateText(outXmlFile)
+                Using filewriter1 As StreamWriter = File.CreateText(outXmlFile)
                 filewriter1.WriteLine("<?xml version=""1.0"" ?>")
                 filewriter1.WriteLine("<Index>")
 
                 lngindex = 0
                 Dim strKeyData As String
 
-                For lineindex As Integer = 1 To NumElements
+                For lineindex As Integer = 1 To Math.Min(NumElements, SplitHeaders.Length) - 1
 
                     ' Element numbers count only written entries, giving <index1
                     ' name="...">value</index1>, <index2 ...> and so on.
@@ -143,7 +143,7 @@ Partial Public Class frmMain
                         If SplitHeaders(lineindex).ToLower = "filepath" Then ' check if the filepath is being index
                             SplitRecord(lineindex) = outpath
                         End If
-                        strKeyData = strKeyData + " name=" & Chr(34) & SplitHeaders(lineindex) & Chr(34) & ">" & SplitRecord(lineindex)
+                        strKeyData = strKeyData + " name=" & Chr(34) & SplitHeaders(lineindex) & Chr(34) & ">" & System.Security.SecurityElement.Escape(SplitRecord(lineindex))
                         strKeyData = strKeyData + "</index" & lngindex + 1 & ">"
 
                         filewriter1.WriteLine(strKeyData)
@@ -153,10 +153,11 @@ Partial Public Class frmMain
                 Next
                 filewriter1.WriteLine("</Index>")
                 filewriter1.Close()
+                End Using
             End If
 
         Catch ex As Exception
-
+            WriteLog("    CSV/XML export failed: " & ex.Message, 1)
 
         End Try
 
@@ -214,6 +215,7 @@ Partial Public Class frmMain
                 ' The CSV is always overwritten, never appended, so it holds one record per
                 ' destination file.
                 filewriter = File.CreateText(Path.GetDirectoryName(destFilePath) + "\" + Path.GetFileNameWithoutExtension(destFilePath) + ".csv")
+                Using filewriter
 
                 If DocTypeProps.RemoveCSVHeader = False Then
                     filewriter.WriteLine(strHeader)
@@ -221,6 +223,7 @@ Partial Public Class frmMain
 
                 filewriter.WriteLine(Replace(strline, "'", Chr(34)))
                 filewriter.Close()
+                End Using
 
             End If
 
@@ -237,6 +240,7 @@ Partial Public Class frmMain
                 End If
 
                 filewriter1 = File.CreateText(XMLPathString)
+                Using filewriter1
                 filewriter1.WriteLine("<?xml version=""1.0"" ?>")
                 filewriter1.WriteLine("<Index>")
 
@@ -249,7 +253,7 @@ Partial Public Class frmMain
                             ' caller's strXMLValue.
                             strXMLValue(zoneindex) = destFilePath
                         End If
-                        strKeyData = strKeyData + " name=" & Chr(34) & strxmlname(zoneindex) & Chr(34) & ">" & strXMLValue(zoneindex)
+                        strKeyData = strKeyData + " name=" & Chr(34) & strxmlname(zoneindex) & Chr(34) & ">" & System.Security.SecurityElement.Escape(strXMLValue(zoneindex))
                         strKeyData = strKeyData + "</index" & XMLCounter + 1 & ">"
 
                         filewriter1.WriteLine(strKeyData)
@@ -259,12 +263,13 @@ Partial Public Class frmMain
 
                 filewriter1.WriteLine("</Index>")
                 filewriter1.Close()
+                End Using
 
 
             End If
 
         Catch ex As Exception
-
+            WriteLog("    CSV/XML save failed: " & ex.Message, 1)
 
         End Try
 
@@ -469,8 +474,8 @@ Partial Public Class frmMain
             Next
 
 
-            ' Any exception, including an invalid pattern, returns False with no warning shown,
-            ' even when prompts are enabled.
+            ' Any exception, including an invalid pattern, warns (unless prompts are disabled)
+            ' and returns False.
             If IRServices.MatchRegexPattern("Z" + inRule + "Z", "Z" + InValue + "Z") = False Then
                 strMsg = "The value '" & InValue & "' does not match " & inField & "'s validation rule '" & inRule & "'."
                 If IndexProps.DisablePrompts = False Then
@@ -479,8 +484,10 @@ Partial Public Class frmMain
                 Return False
             End If
             Return True
-        Catch
-
+        Catch exRegEx As Exception
+            If IndexProps.DisablePrompts = False Then
+                popupWarning("The validation rule for " & inField & " could not be applied: " & exRegEx.Message)
+            End If
             Return False
         End Try
 
@@ -612,6 +619,7 @@ Partial Public Class frmMain
 
             _gdPictureImaging.TiffCloseMultiPageFile(imgtemp)
             _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
+            imgtemp = 0
 
             ocrTextTif = PrepareOCRString(ocrTextTif)
             ocrSource = "Tess"
@@ -637,8 +645,11 @@ Partial Public Class frmMain
             clipimage = Temp_Path() + "\" + iZone.ToString + "ocrClip.tif"
             _gdPictureImaging.SaveAsTIFF(mvarOCRClip, clipimage, TiffCompression.TiffCompressionCCITT4)
 
-            _gdPictureImaging.TiffCloseMultiPageFile(imgtemp)
-            _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
+            If imgtemp <> 0 Then
+                _gdPictureImaging.TiffCloseMultiPageFile(imgtemp)
+                _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
+                imgtemp = 0
+            End If
 
             'set docu options
             SetOCRProperties()
@@ -730,7 +741,9 @@ Partial Public Class frmMain
 
         WriteLog("    OCR " + KeyName + "= " + finalocr + "(" + ocrSource + " Confidence= " + ocrConfidence.ToString + "%", 1)
 
-        _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
+        If imgtemp <> 0 Then
+            _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
+        End If
         imgtemp = 0
 
         ' Spaces are removed after logging, so the log shows the text with spaces.
