@@ -62,9 +62,9 @@ Partial Public Class frmMain
           ' form separate columns.
           inTextMined &= inBarcodes
         End If
-        ' The header is written on every call, so unless RemoveCSVHeader is set, an appended file
-        ' gets a header line before each record.
-        If Not DocTypeProps.RemoveCSVHeader Then
+        ' Unless RemoveCSVHeader is set, the header is written only while the file is still
+        ' empty.
+        If Not DocTypeProps.RemoveCSVHeader AndAlso objStreamWriter.BaseStream.Length = 0 Then
           objStreamWriter.WriteLine(strIndexFields)
         End If
         ' Callers can quote values with single quotes; any literal apostrophe also turns into a
@@ -97,10 +97,11 @@ Partial Public Class frmMain
         ' CreateText replaces an existing file, so with daily or batch naming each call overwrites
         ' the XML instead of adding to it.
         objStreamWriter = File.CreateText(strXMLFile)
+        Using objStreamWriter
         objStreamWriter.WriteLine("<?xml version=""1.0"" ?>")
         objStreamWriter.WriteLine("<Index>")
         Dim Index As Integer = 0
-        For i = 1 To myCount
+        For i = 1 To Math.Min(myCount, arrIndexNames.Length) - 1
           ' Elements are numbered by entries actually written (index1, index2, ...), not by
           ' position in the value list.
           strXML = "<index" & Index + 1
@@ -111,7 +112,7 @@ Partial Public Class frmMain
             If arrIndexNames(i).ToLower = "filepath" Then
               arrValues(i) = outpath
             End If
-            strXML &= " name=""" & arrIndexNames(i) & """>" & arrValues(i)
+            strXML &= " name=""" & arrIndexNames(i) & """>" & System.Security.SecurityElement.Escape(arrValues(i))
             strXML &= "</index" & Index + 1 & ">"
             objStreamWriter.WriteLine(strXML)
             Index += 1
@@ -120,9 +121,10 @@ Partial Public Class frmMain
         Next
         objStreamWriter.WriteLine("</Index>")
         objStreamWriter.Close()
+        End Using
       End If
     Catch ex As Exception
-
+      ModuleComm.WriteLog("    CSV/XML export failed: " & ex.Message, 1)
     End Try
   End Sub
   Private Sub SaveXMLCSV(ByVal InProps As ModuleStartUp.MiningDef,
@@ -166,11 +168,13 @@ Partial Public Class frmMain
         ' This always replaces the CSV rather than appending, and each record ends with a trailing
         ' comma.
         objStreamWriter = File.CreateText(Path.GetDirectoryName(destFilePath) & "\" & Path.GetFileNameWithoutExtension(destFilePath) & ".csv")
+        Using objStreamWriter
         If Not DocTypeProps.RemoveCSVHeader Then
           objStreamWriter.WriteLine(strNameString)
         End If
         objStreamWriter.WriteLine(Replace(strRecordString, "'", Chr(34)))
         objStreamWriter.Close()
+        End Using
       End If
 
       'now write the out put for the xml
@@ -182,6 +186,7 @@ Partial Public Class frmMain
         End If
 
         objStreamWriter = File.CreateText(strXML)
+        Using objStreamWriter
         objStreamWriter.WriteLine("<?xml version=""1.0"" ?>")
         objStreamWriter.WriteLine("<Index>")
         For i = 1 To fielcount
@@ -192,7 +197,7 @@ Partial Public Class frmMain
               ' the call returns.
               strXMLValue(i) = destFilePath
             End If
-            strValueString = strValueString & " name=" & Chr(34) & strxmlname(i) & Chr(34) & ">" & strXMLValue(i)
+            strValueString = strValueString & " name=" & Chr(34) & strxmlname(i) & Chr(34) & ">" & System.Security.SecurityElement.Escape(strXMLValue(i))
             strValueString &= "</index" & Index + 1 & ">"
             objStreamWriter.WriteLine(strValueString)
             Index += 1
@@ -200,10 +205,11 @@ Partial Public Class frmMain
         Next
         objStreamWriter.WriteLine("</Index>")
         objStreamWriter.Close()
+        End Using
       End If
 
     Catch ex As Exception
-
+      ModuleComm.WriteLog("    CSV/XML save failed: " & ex.Message, 1)
     End Try
   End Sub
 #End Region
@@ -396,7 +402,10 @@ skip:
       End If
 
     Catch ex As Exception
-      ' An invalid pattern or any other exception fails the value without showing a warning.
+      ' An invalid pattern or any other exception fails the value with a warning.
+      If IndexProps.DisablePrompts = False Then
+        popupWarning("The validation rule for " & inField & " could not be applied: " & ex.Message)
+      End If
       Return False
     End Try
   End Function
@@ -531,6 +540,7 @@ skip:
       TEXT2 = IRServices.GDOcrClipboard("", mvarOCRClip, CONF2, regionResult, myLang)
       _gdPictureImaging.TiffCloseMultiPageFile(imageTemp)
       _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
+      imageTemp = 0
 
       TEXT2 = ModCCP.PrepareOCRString(TEXT2)
 
@@ -555,8 +565,11 @@ skip:
       ' file.
       Dim tempClipPath As String = ModCCP.Temp_Path() & "\" & iZone.ToString & "ocrClip.tif"
       _gdPictureImaging.SaveAsTIFF(mvarOCRClip, tempClipPath, TiffCompression.TiffCompressionCCITT4)
-      _gdPictureImaging.TiffCloseMultiPageFile(imageTemp)
-      _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
+      If imageTemp <> 0 Then
+        _gdPictureImaging.TiffCloseMultiPageFile(imageTemp)
+        _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
+        imageTemp = 0
+      End If
 
       SetOCRProperties()
 
@@ -639,7 +652,9 @@ skip:
     End If
 
     ModuleComm.WriteLog("    OCR " & name & "= " & strText & "(" & ocrSource & " Confidence= " & ocrConfidence.ToString & "%", 1)
-    _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
+    If imageTemp <> 0 Then
+      _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
+    End If
     imageTemp = 0
 
     ' Spaces are removed after logging, so the log shows the text with its spaces.
