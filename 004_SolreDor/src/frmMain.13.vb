@@ -186,7 +186,7 @@ Partial Public Class frmMain
 
                                 strTextValue = newDate.ToString("MM/dd/yyyy")
                                 popupWarning("Please enter a valid date in the field (Month/Day/Year): " & FieldName)
-                                Return ""
+                                Return False
                             Else
                                 strTextValue = Convert.ToDateTime(strTextValue).ToString("MM/dd/yyyy")
                                 If Not (ModuleStartUp.IndexProps.IndexDBType.ToLower = "sql" Or _
@@ -288,10 +288,10 @@ Partial Public Class frmMain
                 If strXMLName(j) <> "" Then
                     'replace filepath with field
                     If strRename.ToLower().Contains(strXMLName(j).ToLower()) Then
-                        strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "Then%" & strXMLName(j), strXMLValue(j), RegexOptions.IgnoreCase)
+                        strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "Then%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
 
                     End If
-                    strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "%field" & j.ToString, strXMLValue(j), RegexOptions.IgnoreCase)
+                    strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "%field" & j.ToString & "(?!\d)", strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
                 End If
             Next
 
@@ -324,7 +324,7 @@ Partial Public Class frmMain
                     If TypeOf (ctl) Is TextBox Or TypeOf (ctl) Is ComboBox Then
 
                         If InStr(strRename.ToLower(), ctl.Tag.tolower) > 0 Then
-                            strRename = Replace(strRename.ToLower, "%" & ctl.Tag.tolower, ctl.Text)
+                            strRename = Replace(strRename, "%" & ctl.Tag.tolower, ctl.Text, 1, -1, CompareMethod.Text)
 
                         End If
                     End If
@@ -347,7 +347,7 @@ Partial Public Class frmMain
                         If TypeOf (ctl) Is TextBox Or TypeOf (ctl) Is ComboBox Then
 
                             If InStr(arfFolder.ToLower(), ctl.Tag.tolower) > 0 Then
-                                arfFolder = Replace(arfFolder.ToLower, "%" & ctl.Tag.tolower, ctl.Text)
+                                arfFolder = Replace(arfFolder, "%" & ctl.Tag.tolower, ctl.Text, 1, -1, CompareMethod.Text)
 
                             End If
                         End If
@@ -358,8 +358,10 @@ Partial Public Class frmMain
                     End If
                 End If
                 For j = 1 To FieldCount - 1
-                    arfFolder = System.Text.RegularExpressions.Regex.Replace(arfFolder, "%" & strXMLName(j), strXMLValue(j), RegexOptions.IgnoreCase)
-                    arfFolder = System.Text.RegularExpressions.Regex.Replace(arfFolder, "%field" & j.ToString, strXMLValue(j), RegexOptions.IgnoreCase)
+                    If strXMLName(j) <> "" Then
+                        arfFolder = System.Text.RegularExpressions.Regex.Replace(arfFolder, "%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                        arfFolder = System.Text.RegularExpressions.Regex.Replace(arfFolder, "%field" & j.ToString & "(?!\d)", strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                    End If
                 Next
                 arfFolder = ReplaceSpecialCharacters(arfFolder, True)
                 If arfFolder.ToLower.Contains("%split") = True Then
