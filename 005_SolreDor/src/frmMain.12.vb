@@ -246,9 +246,9 @@ Partial Public Class frmMain
             For j As Integer = 1 To FieldCount - 1
                 If strXMLName(j) <> "" Then
                     If OutDestFile.ToLower.Contains(strXMLName(j).ToLower) Then
-                        OutDestFile = Regex.Replace(OutDestFile, "%" & strXMLName(j), strXMLValue(j), RegexOptions.IgnoreCase)
+                        OutDestFile = Regex.Replace(OutDestFile, "%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
                     End If
-                    OutDestFile = Regex.Replace(OutDestFile, "%field" & j.ToString, strXMLValue(j), RegexOptions.IgnoreCase)
+                    OutDestFile = Regex.Replace(OutDestFile, "%field" & j.ToString & "(?!\d)", strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
                 End If
             Next
             OutDestFile = GetFileName(OutDestFile, IRServices(1), "|", OutDestFile, myDocs(ActiveFile.SplitNumber).AllRegexData, 1)
@@ -268,7 +268,7 @@ Partial Public Class frmMain
                 For Each ctrl In PanelIndexFile.Controls
                     If TypeOf ctrl Is TextBox Or TypeOf ctrl Is ComboBox Then
                         If InStr(OutDestFile.ToLower, ctrl.Tag.tolower) > 0 Then
-                            OutDestFile = Replace(OutDestFile.ToLower, "%" & ctrl.Tag.tolower, ctrl.Text)
+                            OutDestFile = Replace(OutDestFile, "%" & ctrl.Tag.tolower, ctrl.Text, 1, -1, CompareMethod.Text)
                         End If
                     End If
                 Next
@@ -291,7 +291,7 @@ Partial Public Class frmMain
                     For Each ctrl In PanelIndexFile.Controls
                         If TypeOf ctrl Is TextBox Or TypeOf ctrl Is ComboBox Then
                             If InStr(OutDestFolder.ToLower, ctrl.Tag.tolower) > 0 Then
-                                OutDestFolder = Replace(OutDestFolder.ToLower, "%" & ctrl.Tag.tolower, ctrl.Text)
+                                OutDestFolder = Replace(OutDestFolder, "%" & ctrl.Tag.tolower, ctrl.Text, 1, -1, CompareMethod.Text)
                             End If
                         End If
                     Next
@@ -301,8 +301,10 @@ Partial Public Class frmMain
                 End If
 
                 For j As Integer = 1 To FieldCount - 1
-                    OutDestFolder = Regex.Replace(OutDestFolder, "%" & strXMLName(j), strXMLValue(j), RegexOptions.IgnoreCase)
-                    OutDestFolder = Regex.Replace(OutDestFolder, "%field" & j.ToString, strXMLValue(j), RegexOptions.IgnoreCase)
+                    If strXMLName(j) <> "" Then
+                        OutDestFolder = Regex.Replace(OutDestFolder, "%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                        OutDestFolder = Regex.Replace(OutDestFolder, "%field" & j.ToString & "(?!\d)", strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                    End If
                 Next
                 OutDestFolder = ReplaceSpecialCharacters(OutDestFolder, True)
                 If OutDestFolder.ToLower.Contains("%split") Then OutDestFolder = OutDestFolder.Replace("%split", ActiveFile.SplitNumber.ToString)
