@@ -273,10 +273,10 @@ Partial Public Class frmMain
             txtSimpleField5.Text = ""
 
             chkZone1.Tag = GetDataKey(DocTypeProps.MandatoryZones, 0, "|")
-            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
-            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
-            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
-            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 5, "|")
+            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 1, "|")
+            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
+            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
+            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
             ' All five boxes are cleared first so that a zone checked for the previous type does
             ' not stay checked when the new key is not "1".
             chkZone1.Checked = False
