@@ -395,10 +395,10 @@ Partial Public Class frmMain
             'mandatory zones
             'this relates to the DocType mandatory search
             chkZone1.Tag = GetDataKey(DocTypeProps.MandatoryZones, 0, "|")
-            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
-            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
-            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
-            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 5, "|")
+            chkZone2.Tag = GetDataKey(DocTypeProps.MandatoryZones, 1, "|")
+            chkZone3.Tag = GetDataKey(DocTypeProps.MandatoryZones, 2, "|")
+            chkZone4.Tag = GetDataKey(DocTypeProps.MandatoryZones, 3, "|")
+            chkZone5.Tag = GetDataKey(DocTypeProps.MandatoryZones, 4, "|")
             ' All five boxes are cleared first so that checks from the previous document type do
             ' not carry over into this one.
             chkZone1.Checked = False
