@@ -143,13 +143,13 @@ Partial Public Class frmMain
                                 ' leaves the page as it is.
                                 If orientation = 90 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 3)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                    popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf orientation = 180 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 2)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                    popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf orientation = 270 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 1)
-                                    popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                    popupNotification("   Rotated Page 1 270 degrees")
                                 End If
 
                                 ' The OCR result and document are cleared here, so the next OCR on
@@ -231,13 +231,13 @@ Partial Public Class frmMain
                                 If _gdPictureOcr.GetStat = GdPictureStatus.OK Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
                                 If orientation = 90 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 3)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                    popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf orientation = 180 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 2)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                    popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf orientation = 270 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, 1)
-                                    popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                    popupNotification("   Rotated Page 1 270 degrees")
                                 End If
 
                                 _document.DiscardOcrResult()
@@ -320,6 +320,7 @@ Partial Public Class frmMain
 
                         'Return Items
                         IRServices.ReadBarcodes(barcodeFile, 1, 1, tsProgressBar)
+                        IO.File.Delete(barcodeFile)
                         txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         txtBarcodeExtraction.Text = IRServices(1)
                         txtBarcodeType.Text = IRServices.PageBarcodeType(1)
@@ -366,8 +367,9 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-            ' Errors are not shown. Only the wait cursor is reset.
+            ' The wait cursor is reset and the error shown.
             Me.Cursor = Me.DefaultCursor
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -559,7 +561,7 @@ Partial Public Class frmMain
             dbSavePrivacySettings(gboxIDentitySettings)
 
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
