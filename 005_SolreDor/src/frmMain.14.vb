@@ -141,13 +141,13 @@ Partial Public Class frmMain
                                 ' by Rotate270.
                                 If intRotation = 90 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                    popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf intRotation = 180 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                    popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf intRotation = 270 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                                    popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                    popupNotification("   Rotated Page 1 270 degrees")
                                 End If
                                 _document.DiscardOcrResult()
                                 _document.Close()
@@ -234,13 +234,13 @@ Partial Public Class frmMain
                                 End If
                                 If intRotation = 90 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                                    popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf intRotation = 180 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                                    popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                                    popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf intRotation = 270 Then
                                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                                    popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                                    popupNotification("   Rotated Page 1 270 degrees")
                                 End If
                                 _document.DiscardOcrResult()
                                 _document.Close()
@@ -318,6 +318,7 @@ Partial Public Class frmMain
 
                         _gdPictureImaging.SaveAsTIFF(mvarrenderpage, sFilename, TiffCompression.TiffCompressionAUTO)
                         IRServices.ReadBarcodes(sFilename, 1, 1)
+                        IO.File.Delete(sFilename)
                         Me.txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         txtBarcodeExtraction.Text = IRServices.PageBarcode(1)
                         Me.txtBarcodeType.Text = IRServices.PageBarcodeType(1)
@@ -354,8 +355,9 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
-            ' Errors are swallowed; only the cursor is restored.
+            ' The cursor is restored and the error shown.
             Me.Cursor = DefaultCursor
+            popupWarning(ex.Message)
         End Try
 
 
@@ -397,6 +399,7 @@ Partial Public Class frmMain
                 txtResults = txtSimpleField1
             End If
             ' An empty zone location skips OCR for that field.
+            strOCRString = ""
             If Not inProps.Fields(i).zoneLocation = "" Then
 
                 strOCRString = OCRRegion(currentpage, i, inProps.Fields(i), intConfidence, False, strMode, True)
@@ -559,7 +562,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
-
+            popupWarning(ex.Message)
 
         End Try
 
