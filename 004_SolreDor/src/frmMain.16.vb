@@ -19,7 +19,7 @@ Partial Public Class frmMain
     ''' Loads a sample file and prepares it for profile setup. Images are enhanced page by page and
     ''' page 1 is cloned for display. For PDFs, page 1 is rendered. The page is then optionally
     ''' auto-rotated, copied to the before viewer, and checked for barcodes and OCR zones. Any
-    ''' exception ends the method silently.
+    ''' exception resets the cursor and is shown.
     ''' </summary>
     Private Sub btnDocTypeBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowseForSample.Click
         Try
@@ -114,6 +114,7 @@ Partial Public Class frmMain
 
                             Me.Cursor = Cursors.WaitCursor
                             _gdPictureImaging.SelectPage(mvarrenderpage, 1)
+                            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
 
                         Case ".PDF"
@@ -232,6 +233,8 @@ Partial Public Class frmMain
                 Me.Cursor = Cursors.Default
             End Using
         Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
         End Try
 
     End Sub
