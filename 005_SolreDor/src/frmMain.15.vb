@@ -143,6 +143,7 @@ Partial Public Class frmMain
 
                             Me.Cursor = Cursors.WaitCursor
                             _gdPictureImaging.SelectPage(mvarrenderpage, 1)
+                            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
 
                         Case ".PDF"
@@ -278,7 +279,8 @@ Partial Public Class frmMain
             End Using
 
         Catch ex As Exception
-
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
 
         End Try
 
