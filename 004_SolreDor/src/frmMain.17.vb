@@ -111,6 +111,7 @@ Partial Public Class frmMain
             ' value.
             DBUpdateZoneSettings(MiningProps.DocumentType, 1, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        myRumor.Dispose()
     End Sub
 
     Private Sub btnEditZone2Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone2Regex.Click
@@ -128,6 +129,7 @@ Partial Public Class frmMain
 
             DBUpdateZoneSettings(MiningProps.DocumentType, 2, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        myRumor.Dispose()
     End Sub
 
     Private Sub btnEditZone3Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone3Regex.Click
@@ -145,6 +147,7 @@ Partial Public Class frmMain
 
             DBUpdateZoneSettings(MiningProps.DocumentType, 3, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        myRumor.Dispose()
     End Sub
 
     Private Sub btnEditZone4Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone4Regex.Click
@@ -162,6 +165,7 @@ Partial Public Class frmMain
 
             DBUpdateZoneSettings(MiningProps.DocumentType, 4, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
+        myRumor.Dispose()
     End Sub
 
     Private Sub btnEditZone5Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone5Regex.Click
@@ -180,6 +184,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 5, strOutboundOCRChars, strOutboundFieldName, strOutboundRegex)
         End If
 
+        myRumor.Dispose()
     End Sub
 
     Private Sub TabIWatching_Click(sender As Object, e As EventArgs) Handles TabItemWatching.Click
@@ -188,8 +193,8 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Each call creates a new embedded frmWatchFolder, adds it to the watch panel and hooks its
-    ''' FileSenttoQA event again.
+    ''' The first call creates the embedded frmWatchFolder, adds it to the watch panel and hooks its
+    ''' FileSenttoQA event; later calls show that form again.
     ''' </summary>
     Private Sub LoadWatch()
         Try
@@ -201,6 +206,11 @@ Partial Public Class frmMain
                 End If
             End If
             Dim intcount = 0
+            If TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Any Then
+                tabMain.SelectedTab = Me.TabItemWatch
+                CollapseMenuPanel()
+                Exit Sub
+            End If
             Dim chWatch As New frmWatchFolder()
             intcount = dbGetDocStatusCount("QC")
             ' Tile text is DotNetBar markup, so the count is shown large and bold.
@@ -231,7 +241,7 @@ Partial Public Class frmMain
             ' QA events from the watch form refresh the QA tree and tile count on this form.
             AddHandler chWatch.FileSenttoQA, AddressOf FileSenttoQA
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -359,7 +369,6 @@ Partial Public Class frmMain
 
     Private Sub SelectQANode(ByVal strFilenameGUID As String)
         Try
-            Dim myPrivacyPDF As New GdPicturePDF
             Dim strMessage As String = ""
             Dim strJSONResults As String = ""
             Dim strIndexingProfile As String = ""
