@@ -9,8 +9,8 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Handles clicks from both the search and results trees, but always reads the selection from
     ''' TreeGXSearch. The node's Tag is the file path. Its DataKeyString is pipe-delimited: field 0
-    ''' goes to lblSearchTitle.Tag and fields 1 onward go to the index controls. Any exception ends
-    ''' the handler silently.
+    ''' goes to lblSearchTitle.Tag and fields 1 onward go to the index controls. Any exception
+    ''' resets the cursor and is shown.
     ''' </summary>
     Private Sub TreeGXResults_NodeClick(ByVal sender As Object, e As DevComponents.Tree.TreeGXNodeMouseEventArgs) Handles TreeGXSearch.NodeClick, treeGXResults.NodeClick
         Dim intPages As Integer
@@ -65,6 +65,10 @@ Partial Public Class frmMain
                         IRServices.ConvertImageToPDF(strFile, strPDFFile, IRSession.RenderDPI, intPages)
                         strFile = strPDFFile
                 End Select
+                If strFile = strPDFFile Then
+                    GdViewerIndexing.DisplayFromFile(strFile)
+                    lblIndexingPage.Text = "Page" + vbCrLf + "1 of " + GdViewerIndexing.PageCount.ToString
+                End If
 
                 ' The page count is taken from the file displayed above. This handler only ever
                 ' enables Next.
@@ -94,6 +98,8 @@ Partial Public Class frmMain
 
             tabMain.SelectedTab = TabItemIndexingUI
         Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
         End Try
     End Sub
     Private Sub btnResultsZoomIn2_Click(sender As Object, e As EventArgs) Handles btnZoomSearchIn2.Click
