@@ -140,6 +140,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 1, ModuleStartUp.strOutboundOCRChars, ModuleStartUp.strOutboundFieldName, ModuleStartUp.strOutboundRegex)
         End If
 
+        frmne.Dispose()
     End Sub
     Private Sub btnEditZone2Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone2Regex.Click
         Dim EnterpriseEdition As Boolean
@@ -163,6 +164,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 2, ModuleStartUp.strOutboundOCRChars, ModuleStartUp.strOutboundFieldName, ModuleStartUp.strOutboundRegex)
         End If
 
+        frmne.Dispose()
     End Sub
     Private Sub btnEditZone3Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone3Regex.Click
         Dim EnterpriseEdition As Boolean
@@ -184,6 +186,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 3, ModuleStartUp.strOutboundOCRChars, ModuleStartUp.strOutboundFieldName, ModuleStartUp.strOutboundRegex)
         End If
 
+        frmne.Dispose()
     End Sub
     Private Sub btnEditZone4Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone4Regex.Click
         Dim EnterpriseEdition As Boolean
@@ -205,6 +208,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 4, ModuleStartUp.strOutboundOCRChars, ModuleStartUp.strOutboundFieldName, ModuleStartUp.strOutboundRegex)
         End If
 
+        frmne.Dispose()
     End Sub
     Private Sub btnEditZone5Regex_Click(sender As Object, e As EventArgs) Handles btnEditZone5Regex.Click
         Dim EnterpriseEdition As Boolean
@@ -225,6 +229,7 @@ Partial Public Class frmMain
             DBUpdateZoneSettings(MiningProps.DocumentType, 5, ModuleStartUp.strOutboundOCRChars, ModuleStartUp.strOutboundFieldName, ModuleStartUp.strOutboundRegex)
         End If
 
+        frmne.Dispose()
     End Sub
     ''' <summary>
     ''' Changes only the in-memory profile setting. Nothing is saved here.
@@ -264,8 +269,7 @@ Partial Public Class frmMain
             If File.Exists(value) Then
                 Me.Cursor = Cursors.AppStarting
 
-                ' The viewer shows the source file itself. A conversion below only changes value,
-                ' not what is displayed.
+                ' The viewer shows the source file itself; a converted PDF replaces it below.
                 GdViewerIndexing.DisplayFromFile(value)
                 lblIndexingPage.Text = "Page" & vbCrLf & "1" & " of " & GdViewerIndexing.PageCount.ToString
                 Application.DoEvents()
@@ -293,6 +297,10 @@ Partial Public Class frmMain
                     Case Else
 
                 End Select
+                If value = strnewFilename Then
+                    GdViewerIndexing.DisplayFromFile(value)
+                    lblIndexingPage.Text = "Page" & vbCrLf & "1" & " of " & GdViewerIndexing.PageCount.ToString
+                End If
                 ' Next is only ever enabled here. A one-page file keeps whatever state the button
                 ' already had.
                 If GdViewerIndexing.PageCount > 1 Then btnIndexNextPage.Enabled = True
@@ -319,7 +327,8 @@ Partial Public Class frmMain
             tabMain.SelectedTab = TabItemIndexingUI
 
         Catch ex As Exception
-
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
         End Try
 
 
@@ -363,6 +372,11 @@ Partial Public Class frmMain
                 End If
             End If
             Dim intcount = 0
+            If TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Any Then
+                tabMain.SelectedTab = Me.TabItemWatch
+                CollapseMenuPanel()
+                Exit Sub
+            End If
             Dim chWatch As New frmWatchFolder()
             intcount = dbGetDocStatusCount("QC")
             ' Tile text is DotNetBar markup, so the count is shown large and bold.
@@ -393,7 +407,7 @@ Partial Public Class frmMain
             ' QA events from the watch form refresh the QA tree and tile count on this form.
             AddHandler chWatch.FileSenttoQA, AddressOf FileSenttoQA
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -457,7 +471,6 @@ Partial Public Class frmMain
         Try
             Dim strSourcePDFnew As String = ""
             Dim filename As String
-            Dim qaPDF As New GdPicturePDF
             Dim ErrString As String = ""
             Dim Path As String = ""
             Dim Barcodes As String = ""
@@ -532,10 +545,16 @@ Partial Public Class frmMain
             End If
             DocTypeProps = LoadProcessingSettings(qadoctype)
             If MiningProps.BarcodeMining Then
-                ' Barcodes are re-read from a fresh render of the current PDF page at RenderDPI,
-                ' saved as a temp TIFF. The GdPicture image is released once the file is written.
+                ' Barcodes are re-read from a fresh render of the current PDF page at RenderDPI (an
+                ' image file is loaded directly), saved as a temp TIFF. The GdPicture image is
+                ' released once the file is written.
                 Dim tempTiffPath As String = Temp_Path() & "\" & Guid.NewGuid.ToString & ".tif"
-                Dim img As Integer = Me.GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                Dim img As Integer
+                If IO.Path.GetExtension(strSourcePDFnew).ToLower = ".pdf" Then
+                    img = Me.GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                Else
+                    img = _gdPictureImaging.CreateGdPictureImageFromFile(strSourcePDFnew)
+                End If
                 _gdPictureImaging.TiffSaveAsMultiPageFile(img, tempTiffPath, TiffCompression.TiffCompressionAUTO)
                 _gdPictureImaging.TiffCloseMultiPageFile(img)
                 _gdPictureImaging.ReleaseGdPictureImage(img)
