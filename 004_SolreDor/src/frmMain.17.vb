@@ -87,6 +87,7 @@ Partial Public Class frmMain
             AdvTreeDocTypes.Nodes(0).ExpandAll()
 
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
 
     End Sub
