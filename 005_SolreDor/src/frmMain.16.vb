@@ -13,7 +13,7 @@ Partial Public Class frmMain
     ''' <summary>
     ''' Rebuilds the doc type nodes under the first root and the bookmark combo from the first
     ''' profile table. Each row with a DocClassName adds one node and one combo item, so both lists
-    ''' hold the same types in the same order. Errors are swallowed, which can leave both lists
+    ''' hold the same types in the same order. Errors are reported, and can leave both lists
     ''' cleared or partly filled.
     ''' </summary>
     Private Sub reloadCurrentDBDocTypes()
@@ -99,7 +99,7 @@ Partial Public Class frmMain
             AdvTreeDocTypes.Nodes(0).ExpandAll()
 
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
