@@ -106,7 +106,7 @@ Partial Public Class frmMain
                     txtResultsBarcodes.Text = inBars
                     txtResultsBarConfidence.Text = inBarConfidence
                     gboxBarcodeResults.Top = GroupIndexFile.Top + GroupIndexFile.Height + 50
-                    gboxQCReason.Top = gboxBarcodeResults.Top + GroupIndexFile.Height + 50
+                    gboxQCReason.Top = gboxBarcodeResults.Top + gboxBarcodeResults.Height + 50
                     GroupIndexFile.Visible = False
                 Else
                     gboxBarcodeResults.Visible = False
@@ -184,6 +184,7 @@ Partial Public Class frmMain
             pgHeight = inviewer.PageHeight
             ' Renders the first page only; a result of zero means nothing is loaded and no regions
             ' are drawn.
+            If m_currentImage <> 0 AndAlso m_currentImage <> mvarrenderpage Then _gdPictureImaging.ReleaseGdPictureImage(m_currentImage)
             m_currentImage = inPDF.RenderPageToGdPictureImage(ModCCP.IRSession.RenderDPI, True, 0)
             If (m_currentImage = 0) Then
                 popupWarning("No file Is loaded to process")
@@ -518,7 +519,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -702,10 +703,10 @@ Partial Public Class frmMain
             Dim strReplacement As String
             Dim strReplacementtext As String
             strBaseFilename = MiningProps.FileRenameString
-            ' For a rejected file, the name and extension come from the lower-cased path without
-            ' ".rejected": "C:\Q\Scan1.pdf.rejected" gives "c:\q\scan1.pdf" and ".pdf".
+            ' For a rejected file, the name and extension come from the path without ".rejected"
+            ' (any case): "C:\Q\Scan1.pdf.rejected" gives "C:\Q\Scan1.pdf" and ".pdf".
             If InFile.ToLower.Contains(".rejected") Then
-                strOriginalFilename = InFile.ToLower.Replace(".rejected", "")
+                strOriginalFilename = Replace(InFile, ".rejected", "", 1, -1, CompareMethod.Text)
                 strFileExt = Path.GetExtension(strOriginalFilename)
             Else
                 strOriginalFilename = Path.GetFileName(InFile)
@@ -719,13 +720,12 @@ Partial Public Class frmMain
             If strFilename = "" Then
                 strFilename = Guid.NewGuid().ToString()
             End If
-            ' %split and %seq both become the split number. The check ignores case but Replace
-            ' does not, so only the lower-case token is substituted.
+            ' %split and %seq, in any case, both become the split number.
             If strFilename.ToLower.Contains("%split") Then
-                strFilename = strFilename.Replace("%split", ActiveFile.SplitNumber.ToString)
+                strFilename = Replace(strFilename, "%split", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
             End If
             If strFilename.ToLower.Contains("%seq") Then
-                strFilename = strFilename.Replace("%seq", ActiveFile.SplitNumber.ToString)
+                strFilename = Replace(strFilename, "%seq", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
             End If
             If strFilename.ToLower.Contains("%filename") Then
                 strFilename = strFilename.Replace("%filename", Path.GetFileNameWithoutExtension(strOriginalFilename))
@@ -743,10 +743,10 @@ Partial Public Class frmMain
                 strFolder = ModCCP.GetFileName(MiningProps.FolderString, strBarcodes, "|", strFilename, strTextmined, 1)
                 strFolder = ReplaceSpecialCharacters(strFolder, True)
                 If strFolder.ToLower.Contains("%split") Then
-                    strFolder = strFolder.Replace("%split", ActiveFile.SplitNumber.ToString)
+                    strFolder = Replace(strFolder, "%split", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
                 End If
                 If strFolder.ToLower.Contains("%seq") Then
-                    strFolder = strFolder.Replace("%seq", ActiveFile.SplitNumber.ToString)
+                    strFolder = Replace(strFolder, "%seq", ActiveFile.SplitNumber.ToString, 1, -1, CompareMethod.Text)
                 End If
                 outDestPath = strFolder & "\" & strFilename & strFileExt
             Else
@@ -769,7 +769,10 @@ Partial Public Class frmMain
 
             End If
             ' A file still in use is copied, not moved, and the source stays in place; an
-            ' exception entry is recorded.
+            ' exception entry is recorded. An existing destination first gets a sequence name.
+            If File.Exists(outDestPath) Then
+                outDestPath = ModCCP.GetSequFileName(outDestPath)
+            End If
             If FileInUse(InFile) Then
                 If FileInUse(InFile) = True Then
                     mvarExceptionCount += 1
@@ -843,7 +846,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
