@@ -619,7 +619,7 @@ Partial Public Class frmMain
                     txtResultsBarcodes.Text = inBars
                     txtResultsBarConfidence.Text = inBarConfidence
                     gboxBarcodeResults.Top = GroupIndexFile.Top + GroupIndexFile.Height + 50
-                    gboxQCReason.Top = gboxBarcodeResults.Top + GroupIndexFile.Height + 50
+                    gboxQCReason.Top = gboxBarcodeResults.Top + gboxBarcodeResults.Height + 50
                     GroupIndexFile.Visible = False
                 Else
                     gboxBarcodeResults.Visible = False
@@ -669,6 +669,7 @@ Partial Public Class frmMain
 
             Dim myWidth = inviewer.PageWidth
             Dim myheight = inviewer.PageHeight
+            If m_currentImage <> 0 AndAlso m_currentImage <> mvarrenderpage Then _gdPictureImaging.ReleaseGdPictureImage(m_currentImage)
             m_currentImage = inPDF.RenderPageToGdPictureImage(CSng(IRSession.RenderDPI), True, 0)
             ' A returned image ID of 0 means the page could not be rendered.
             If m_currentImage = 0 Then
