@@ -261,7 +261,7 @@ NextField:
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -408,10 +408,10 @@ NextField:
             Dim mystr As String
             Dim strnewtext As String = MiningProps.FileRenameString
             ' The ".rejected" marker is stripped case-insensitively and the extension is taken
-            ' from the inner name, e.g. "Scan1.pdf.rejected" gives ".pdf". mystr is lower-cased
-            ' here, so the %filename value is lower case on this path.
+            ' from the inner name, e.g. "Scan1.pdf.rejected" gives ".pdf". mystr keeps its case,
+            ' so the %filename value does too.
             If InFile.ToLower.Contains(".rejected") Then
-                mystr = InFile.ToLower.Replace(".rejected", "")
+                mystr = Replace(InFile, ".rejected", "", 1, -1, CompareMethod.Text)
                 mytype = Path.GetExtension(mystr)
             Else
                 mystr = Path.GetFileName(InFile)
@@ -425,10 +425,9 @@ NextField:
             If OutFName = "" Then
                 OutFName = Guid.NewGuid.ToString
             End If
-            ' %split and %seq both become CurrentDoc.SplitNumber. The test is case-insensitive but
-            ' Replace is not, so tokens are only replaced when written in lower case.
-            If OutFName.ToLower.Contains("%split") = True Then OutFName = OutFName.Replace("%split", CurrentDoc.SplitNumber.ToString)
-            If OutFName.ToLower.Contains("%seq") = True Then OutFName = OutFName.Replace("%seq", CurrentDoc.SplitNumber.ToString)
+            ' %split and %seq, in any case, both become CurrentDoc.SplitNumber.
+            If OutFName.ToLower.Contains("%split") = True Then OutFName = Replace(OutFName, "%split", CurrentDoc.SplitNumber.ToString, 1, -1, CompareMethod.Text)
+            If OutFName.ToLower.Contains("%seq") = True Then OutFName = Replace(OutFName, "%seq", CurrentDoc.SplitNumber.ToString, 1, -1, CompareMethod.Text)
             If OutFName.ToLower.Contains("%filename") = True Then OutFName = OutFName.Replace("%filename", Path.GetFileNameWithoutExtension(mystr))
             ' Cleaning runs after token substitution so the substituted values are cleaned too.
             OutFName = ReplaceSpecialCharacters(OutFName, True)
@@ -436,8 +435,8 @@ NextField:
             If MiningProps.FolderString <> "" Then
                 outDestFolder = GetFileName(MiningProps.FolderString, strBarcodes, "|", OutFName, strTextmined, 1)
                 outDestFolder = ReplaceSpecialCharacters(outDestFolder, True)
-                If outDestFolder.ToLower.Contains("%split") = True Then outDestFolder = outDestFolder.Replace("%split", CurrentDoc.SplitNumber.ToString)
-                If outDestFolder.ToLower.Contains("%seq") = True Then outDestFolder = outDestFolder.Replace("%seq", CurrentDoc.SplitNumber.ToString)
+                If outDestFolder.ToLower.Contains("%split") = True Then outDestFolder = Replace(outDestFolder, "%split", CurrentDoc.SplitNumber.ToString, 1, -1, CompareMethod.Text)
+                If outDestFolder.ToLower.Contains("%seq") = True Then outDestFolder = Replace(outDestFolder, "%seq", CurrentDoc.SplitNumber.ToString, 1, -1, CompareMethod.Text)
                 ' For example, "D:\Out" with folder "Invoices\North", name "INV1" and type ".pdf"
                 ' gives "D:\Out\Invoices\North\INV1.pdf".
                 outDestPath = outDestFolder & "\" & OutFName & mytype
@@ -459,10 +458,10 @@ NextField:
             End If
 
             'Copy the file to the destination folder
+            If File.Exists(outDestPath) Then outDestPath = GetSequFileName(outDestPath)
             If FileInUse(InFile) Then
-                ' This branch copies instead of moving, so the source file stays in place. It also
-                ' skips the renaming of an existing target, so File.Copy throws if outDestPath
-                ' already exists.
+                ' This branch copies instead of moving, so the source file stays in place. An
+                ' existing target was given a sequence name above.
                 If FileInUse(InFile) Then
                     mvarExceptionCount += 1
                     DBAddException(strguid, "FileInUse", "Open File", "File Is In use by another process")
@@ -529,7 +528,7 @@ NextField:
             End If
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
