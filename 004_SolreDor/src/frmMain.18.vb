@@ -589,8 +589,7 @@ NextField:
     ''' One handler serves all four options, so it runs for the option being cleared as well as the
     ''' one being set; the final state follows whichever is checked. The MySQL option leaves
     ''' strPrivacyAuditConn as it was. The SQL string is built from the session values at this
-    ''' moment, so later edits to the SQL boxes update IRSession but not the string until an option
-    ''' changes again.
+    ''' moment, and later edits to the SQL boxes rebuild it while the SQL option stays checked.
     ''' </summary>
     Private Sub optDBCloud_CheckedChanged(sender As Object, e As EventArgs) Handles optDBSQL.CheckedChanged, optDBAccess.CheckedChanged, optDBCloud.CheckedChanged, optDBMySQL.CheckedChanged
         If optDBCloud.Checked Then
@@ -612,21 +611,31 @@ NextField:
         txtAuditSQLPassword.Enabled = optDBSQL.Checked
     End Sub
 
+    Private Sub RefreshAuditSQLConn()
+        If optDBSQL.Checked Then
+            strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
+        End If
+    End Sub
+
     Private Sub txtSQLServer_TextChanged_1(sender As Object, e As EventArgs) Handles txtAuditSQLServer.TextChanged
         IRSession.AuditSQLServer = txtAuditSQLServer.Text
+        RefreshAuditSQLConn()
     End Sub
 
     Private Sub txtSQLDBName_TextChanged_1(sender As Object, e As EventArgs) Handles txtAuditSQLDBName.TextChanged
         IRSession.AuditSQLDBName = txtAuditSQLDBName.Text
+        RefreshAuditSQLConn()
     End Sub
 
 
     Private Sub txtSQLLogin_TextChanged(sender As Object, e As EventArgs) Handles txtAuditSQLLogin.TextChanged
         IRSession.AuditUserName = Me.txtAuditSQLLogin.Text
+        RefreshAuditSQLConn()
     End Sub
 
     Private Sub txtSQLPassword_TextChanged(sender As Object, e As EventArgs) Handles txtAuditSQLPassword.TextChanged
         IRSession.AuditUserPWD = Me.txtAuditSQLPassword.Text
+        RefreshAuditSQLConn()
     End Sub
 
     Private Sub chkExportCSVofBarcodes_CheckedChanged(sender As Object, e As EventArgs) Handles chkExportCSVofBarcodes.CheckedChanged
