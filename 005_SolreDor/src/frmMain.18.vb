@@ -56,7 +56,7 @@ Partial Public Class frmMain
         ElseIf optDBSQL.Checked Then
             IRSession.AuditDBType = "SQL"
             ' The string is built from the session values at the moment the option changes. Later
-            ' edits in the four SQL boxes update IRSession but do not rebuild it. Example: server
+            ' edits in the four SQL boxes rebuild it while this option stays checked. Example: server
             ' "srv", database "audit" gives "Server=srv;Database=audit;User ID=...;Password=...;".
             strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
         ElseIf optDBMySQL.Checked Then
@@ -73,21 +73,31 @@ Partial Public Class frmMain
         txtAuditSQLPassword.Enabled = optDBSQL.Checked
     End Sub
 
+    Private Sub RefreshAuditSQLConn()
+        If optDBSQL.Checked Then
+            strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
+        End If
+    End Sub
+
     Private Sub txtSQLServer_TextChanged_1(sender As Object, e As EventArgs) Handles txtAuditSQLServer.TextChanged
         IRSession.AuditSQLServer = txtAuditSQLServer.Text
+        RefreshAuditSQLConn()
     End Sub
 
     Private Sub txtSQLDBName_TextChanged_1(sender As Object, e As EventArgs) Handles txtAuditSQLDBName.TextChanged
         IRSession.AuditSQLDBName = txtAuditSQLDBName.Text
+        RefreshAuditSQLConn()
     End Sub
 
     Private Sub txtSQLLogin_TextChanged(sender As Object, e As EventArgs) Handles txtAuditSQLLogin.TextChanged
         IRSession.AuditUserName = txtAuditSQLLogin.Text
+        RefreshAuditSQLConn()
 
     End Sub
 
     Private Sub txtSQLPassword_TextChanged(sender As Object, e As EventArgs) Handles txtAuditSQLPassword.TextChanged
         IRSession.AuditUserPWD = txtAuditSQLPassword.Text
+        RefreshAuditSQLConn()
 
     End Sub
 
