@@ -30,6 +30,7 @@ Partial Public Class frmMain
                 mvarrenderpage = GDcurrentPDF.RenderPageToGdPictureImage(CSng(IRSession.RenderDPI), True, 0)
             Else
 
+                _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                 _gdPictureImaging.SelectPage(CurrentDoc.GDImageID, intCurrentPage)
                 ' Clone the selected page so the viewer and any rotation work on a copy and
                 ' CurrentDoc.GDImageID keeps its pixels.
