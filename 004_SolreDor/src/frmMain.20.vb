@@ -13,9 +13,11 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
 
+    Private mvarOCRProcessed As Integer
+
     ''' <summary>
     ''' Runs both OCR engines on a filtered copy of the selected zone clip and shows text,
-    ''' confidence and the processed image. Any exception is caught and ignored, so a failure can
+    ''' confidence and the processed image. Any exception is logged and shown, and a failure can
     ''' leave the panels partly updated.
     ''' </summary>
     Private Sub ProcessOCRTest()
@@ -52,7 +54,10 @@ Partial Public Class frmMain
 
             ' Filters run on a clone, so mvarOCRClip stays unchanged and each test starts again
             ' from the unfiltered clip.
+            GdViewerOCRImageProcessed.CloseDocument()
+            If mvarOCRProcessed <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(mvarOCRProcessed)
             tmpImageID = _gdPictureImaging.CreateClonedGdPictureImage(mvarOCRClip)
+            mvarOCRProcessed = tmpImageID
 
             If _gdPictureImaging.IsBitonal(tmpImageID) Then
                 Me.sldOCRThreshold.Enabled = True
@@ -176,7 +181,8 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            WriteLog("ProcessOCRTest: " & ex.Message, 1)
+            popupWarning("The zone test could not be completed: " & ex.Message)
         End Try
     End Sub
 
@@ -330,6 +336,7 @@ Partial Public Class frmMain
             GDcurrentPDF.SelectPage(intCurrentPage)
             mvarrenderpage = GDcurrentPDF.RenderPageToGdPictureImage(ModCCP.IRSession.RenderDPI, True, 0)
         Else
+            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
             _gdPictureImaging.SelectPage(ModCCP.CurrentDoc.GDImageID, intCurrentPage)
             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(ModCCP.CurrentDoc.GDImageID)
         End If
@@ -449,6 +456,7 @@ Partial Public Class frmMain
                 GDcurrentPDF.SelectPage(intCurrentPage)
                 mvarrenderpage = GDcurrentPDF.RenderPageToGdPictureImage(ModCCP.IRSession.RenderDPI, True, 0)
             Else
+                _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                 _gdPictureImaging.SelectPage(ModCCP.CurrentDoc.GDImageID, intCurrentPage)
                 mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(ModCCP.CurrentDoc.GDImageID)
             End If
