@@ -40,6 +40,8 @@ Partial Public Class frmMain
 
     End Sub
 
+    Private mvarOCRProcessed As Integer
+
     ''' <summary>
     ''' Runs the clipped zone through the chosen clean-up filters, then through both OCR engines,
     ''' and shows their raw text, filtered text and confidence side by side.
@@ -63,7 +65,10 @@ Partial Public Class frmMain
                 txtOCRTesseractResults.Text = ""
 
                 ' Filters run on a clone so that every rerun starts from the untouched clip.
+                GdViewerOCRImageProcessed.CloseDocument()
+                If mvarOCRProcessed <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(mvarOCRProcessed)
                 intGDClone = _gdPictureImaging.CreateClonedGdPictureImage(mvarOCRClip)
+                mvarOCRProcessed = intGDClone
                 If Not _gdPictureImaging.IsBitonal(intGDClone) Then
 
                     sldOCRThreshold.Enabled = True
@@ -208,7 +213,8 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
-
+            ModuleComm.WriteLog("ProcessOCRTest: " & ex.Message, 1)
+            popupWarning("The zone test could not be completed: " & ex.Message)
         End Try
     End Sub
 
@@ -357,8 +363,8 @@ Partial Public Class frmMain
         btnSetField1Zone.Left = scDTBottom.SplitterDistance - 70
         btnEditZone1Regex.Left = scDTBottom.SplitterDistance - 36
 
-        ' Reads field 2's button position before it is moved to match field 1 further down.
-        txtSimpleField1.Width = btnSetField2Zone.Left - 72
+        ' Reads field 1's button position, which is set just above.
+        txtSimpleField1.Width = btnSetField1Zone.Left - 72
         lblField1Confidence.Left = txtSimpleField1.Left
         txtSimpleField2.Width = txtSimpleField1.Width
         txtSimpleField3.Width = txtSimpleField1.Width
@@ -428,6 +434,7 @@ Partial Public Class frmMain
             GDcurrentPDF.SelectPage(intCurrentPage)
             mvarrenderpage = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
         Else
+            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
             _gdPictureImaging.SelectPage(CurrentDoc.GDImageID, intCurrentPage)
 
             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
