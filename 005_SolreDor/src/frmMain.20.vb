@@ -112,6 +112,7 @@ Partial Public Class frmMain
             Else
                 ' Non-PDF pages are cloned after the page is selected, so later rotation and
                 ' release act on the clone and not on CurrentDoc.GDImageID.
+                _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                 _gdPictureImaging.SelectPage(CurrentDoc.GDImageID, intCurrentPage)
                 mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
             End If
