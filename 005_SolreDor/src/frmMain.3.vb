@@ -215,9 +215,13 @@ Partial Public Class frmMain
                     Directory.CreateDirectory(Temp_Path() & "\Thread4")
                 End If
             Else
-                ' If the delete fails, for example on a locked file, the catch only logs. The
-                ' Thread folders may then be missing.
-                Directory.Delete(Temp_Path(), True)
+                ' If the delete fails, for example on a locked file, it is logged and the folder
+                ' may be left partly cleared; the Thread folders are still made below.
+                Try
+                    Directory.Delete(Temp_Path(), True)
+                Catch ex As Exception
+                    WriteLog("Could Not clear the temp folder " + ex.Message, 1)
+                End Try
                 Directory.CreateDirectory(Temp_Path())
                 If (Not Directory.Exists(Temp_Path() & "\Thread1")) Then
                     Directory.CreateDirectory(Temp_Path() & "\Thread1")
