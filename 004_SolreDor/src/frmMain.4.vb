@@ -613,8 +613,8 @@ Partial Public Class frmMain
             'Scanning
             chkDuplex.Checked = ScannerProps.Duplex
             ' Without this guard an empty scanner list would throw on SelectedIndex. A TwainSource
-            ' past the end would still throw.
-            If cmbScanners.Items.Count > 0 Then
+            ' past the end is not applied.
+            If cmbScanners.Items.Count > 0 AndAlso ScannerProps.TwainSource < cmbScanners.Items.Count Then
                 cmbScanners.SelectedIndex = ScannerProps.TwainSource
             End If
 
