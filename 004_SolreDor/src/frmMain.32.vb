@@ -323,9 +323,9 @@ Partial Public Class frmMain
             For k As Integer = 1 To iSources
                 cmbScanners.Items.Add(_gdPictureImaging.TwainGetSourceName(Me.Handle, k))
             Next
-            If cmbScanners.Items.Count > 0 Then
+            If cmbScanners.Items.Count > 0 AndAlso ScannerProps.TwainSource < cmbScanners.Items.Count Then
                 ' The saved source index is used as a 0-based combo index, while TWAIN source
-                ' numbers start at 1. It must be less than the source count. Setting it raises
+                ' numbers start at 1; one past the list is not applied. Setting it raises
                 ' SelectedIndexChanged, which writes the index and name back.
                 cmbScanners.SelectedIndex = ScannerProps.TwainSource
             End If
