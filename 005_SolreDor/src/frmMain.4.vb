@@ -126,9 +126,8 @@ Partial Public Class frmMain
             txtAuditSQLPassword.Text = IRSession.AuditUserPWD
 
             chkDuplex.Checked = ScannerProps.Duplex
-            ' TwainSource must be below cmbScanners.Items.Count. Otherwise setting SelectedIndex
-            ' throws, and resolution and mode are left unset.
-            If cmbScanners.Items.Count > 0 Then
+            ' A TwainSource past the end of cmbScanners is not applied.
+            If cmbScanners.Items.Count > 0 AndAlso ScannerProps.TwainSource < cmbScanners.Items.Count Then
                 cmbScanners.SelectedIndex = ScannerProps.TwainSource
             End If
 
