@@ -340,13 +340,17 @@ Partial Public Class frmMain
                         strthumbTags(i) = totalsize.ToString & "|" & PageCount & "|" & Filedate & "|" & TotalDocCOunt.ToString & "|" & myfiletype
                     Next
                     btnPrivacyPage.Text = "Page" & vbNewLine & "1 of " & PageCount.ToString
+                Else
+                    Return False
                 End If
+            Else
+                Return False
             End If
 
             TotalFileSize += totalsize
 
-            ' True is also returned when the file does not exist or LoadFromFile does not return
-            ' OK. Only a refused password or an exception returns False.
+            ' True is returned only when the file was loaded. A missing file, a failed load, a
+            ' refused password or an exception returns False.
             Return True
 
         Catch ex As Exception
@@ -408,6 +412,7 @@ Partial Public Class frmMain
                     Do
                         'creates 4 pages containing the page no
                         i += 1
+                        abortRoutine = True
                         If gdPicture.NewPage(21, 29.7) = GdPictureStatus.OK AndAlso
                            gdPicture.SetFillColor(255, 0, 0) = GdPictureStatus.OK AndAlso
                            gdPicture.SetTextSize(12F) = GdPictureStatus.OK AndAlso
@@ -532,8 +537,9 @@ Partial Public Class frmMain
 
 
             '' Run the Email Form Now
-            Dim EmailForm As New frmEmail(GDcurrentPDF, ThumbPages2)
-            EmailForm.ShowDialog()
+            Using EmailForm As New frmEmail(GDcurrentPDF, ThumbPages2)
+                EmailForm.ShowDialog()
+            End Using
 
         Catch ex As Exception
 
