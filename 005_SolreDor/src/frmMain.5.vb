@@ -431,11 +431,14 @@ Partial Public Class frmMain
                     If CurrentDoc.BOokMarkCount > 0 Then
                         Dim iTotaldOcs As Integer = TotalDocCOunt
                     End If
+                Else
+                    Return False
                 End If
+            Else
+                Return False
             End If
 
-            ' A path that does not exist skips everything above and still returns True, adding a
-            ' size of zero.
+            ' Reached only when the file was loaded.
             TotalFileSize += itempFileSize
             Return True
         Catch ex As Exception
@@ -474,6 +477,7 @@ Partial Public Class frmMain
                     i = 0
                     Do
                         i = i + 1
+                        ErrorOccursInNavigation = True
                         ' The page size is in centimetres because of the unit set above, so 21 by
                         ' 29.7 is A4.
                         If bookmarkPdf.NewPage(21, 29.7) = GdPictureStatus.OK AndAlso bookmarkPdf.SetFillColor(255, 0, 0) = GdPictureStatus.OK AndAlso bookmarkPdf.SetTextSize(12) = GdPictureStatus.OK AndAlso bookmarkPdf.DrawText(fontName, 1, 1, "This is the page " & i.ToString) = GdPictureStatus.OK Then
@@ -574,8 +578,9 @@ Partial Public Class frmMain
             If ModCCP.IRSession.isEvaluation Then
             End If
 
-            Dim fEmail As New frmEmail(GDcurrentPDF, thumbPages)
-            fEmail.ShowDialog()
+            Using fEmail As New frmEmail(GDcurrentPDF, thumbPages)
+                fEmail.ShowDialog()
+            End Using
         Catch ex As Exception
 
         End Try
