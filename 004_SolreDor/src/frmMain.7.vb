@@ -326,12 +326,14 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' This and btnExit_Click both handle btnClose.Click. End stops the process at once, so form
-    ''' closing events do not run, and a handler that has not run yet never runs.
+    ''' closing events do not run, and a handler that has not run yet never runs; btnExit_Click's
+    ''' disposal is therefore run from here first.
     ''' </summary>
     Private Sub btnExit2_Click(sender As System.Object, e As System.EventArgs) Handles btnClose.Click
         Try
             GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
             GDcurrentPDF.CloseDocument()
+            btnExit_Click(sender, e)
             End
         Catch ex As Exception
             End
