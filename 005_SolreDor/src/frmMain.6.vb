@@ -403,16 +403,16 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' End stops the process at once without raising FormClosing. It is reached whether or not
-    ''' cleanup throws.
+    ''' btnExit_Click, which also handles btnClose, does the disposal, logging and exit, whether
+    ''' or not the cleanup here throws.
     ''' </summary>
     Private Sub btnExit2_Click(sender As Object, e As EventArgs) Handles btnClose.Click
         Try
             GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
             GDcurrentPDF.CloseDocument()
-            End
+            btnExit_Click(sender, e)
         Catch ex As Exception
-            End
+            btnExit_Click(sender, e)
         End Try
 
     End Sub
