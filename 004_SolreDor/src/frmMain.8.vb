@@ -71,9 +71,8 @@ Partial Public Class frmMain
             SaveFileDialog1.InitialDirectory = Path.GetDirectoryName(DefaultiniFile)
             SaveFileDialog1.FileName = Path.GetFileName(DefaultiniFile)
             SaveFileDialog1.Filter = " Profile Settings (ini)|*.ini"
-            ' The dialog result is not checked. FileName was preset above, so Cancel leaves it
-            ' non-empty and the current file is saved again.
-            SaveFileDialog1.ShowDialog()
+            ' Cancel saves nothing.
+            If SaveFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
             If SaveFileDialog1.FileName <> "" Then
                 DefaultiniFile = SaveFileDialog1.FileName
                 SaveSettings(DefaultiniFile)
@@ -93,7 +92,7 @@ Partial Public Class frmMain
                                       cmbPrivacyControlMethod.SelectedIndex)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
 
         End Try
     End Sub
