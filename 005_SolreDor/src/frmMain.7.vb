@@ -214,7 +214,7 @@ Partial Public Class frmMain
             SaveFileDialog1.FileName = Path.GetFileName(DefaultiniFile)
             SaveFileDialog1.Filter = " Profile Settings (ini)|*.ini"
 
-            SaveFileDialog1.ShowDialog()
+            If SaveFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
 
             If SaveFileDialog1.FileName <> "" Then
 
@@ -246,7 +246,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
