@@ -705,6 +705,7 @@ Partial Public Class frmMain
             End Select
 
         Loop While bookmarkID <> 0
+        If strError <> "" Then WriteDebug("  ParseBookmarkstoGDBmrk:" & vbCrLf & strError, 0)
 
     End Sub
 
