@@ -111,6 +111,7 @@ Partial Public Class frmMain
             status = oGdPicturePDF.GetStat()
             If status <> GdPicture14.GdPictureStatus.OK AndAlso status <> GdPicture14.GdPictureStatus.NoMoreBookmarks Then message += "  This error occurs in GetBookMarkNextID(): status = " + status.ToString() + vbCrLf
         Loop While bookmarkID <> 0
+        If message <> "" Then WriteDebug("  ParseBookmarkstoGDBmrk:" & vbCrLf & message, 0)
 
 
     End Sub
@@ -428,6 +429,7 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
