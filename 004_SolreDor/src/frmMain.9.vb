@@ -475,6 +475,7 @@ Partial Public Class frmMain
             ' The clip always goes to the same temp file name, so every run overwrites the
             ' previous clip. CCITT Group 4 compression stores the clip as black and white.
             _gdPictureImaging.SaveAsTIFF(blankid, filePath, TiffCompression.TiffCompressionCCITT4)
+            _gdPictureImaging.ReleaseGdPictureImage(blankid)
 
             ' With text mining off, the clip file is still written but no OCR runs.
             If MiningProps.TextMining Then
