@@ -15,7 +15,7 @@ Partial Public Class frmMain
     ''' whichever field zone is selected, or the anchor region if that is selected.
     ''' </summary>
     Private Sub gdViewerMiningOverview_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles gdviewerminingOverview.MouseUp
-        ' Exceptions are caught and ignored, so a failure partway leaves whatever was updated
+        ' Exceptions are caught and shown, so a failure partway leaves whatever was updated
         ' before it.
         Try
 
@@ -61,13 +61,16 @@ Partial Public Class frmMain
                     Dim clipID As Integer = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, ScaledLeft, ScaledTop, ScaledRight, ScaledBottom)
 
                     ' A second clone of the area is displayed in the OCR preview viewer.
+                    Dim prevOCRClip As Integer = mvarOCRClip
                     mvarOCRClip = _gdPictureImaging.CreateClonedGdPictureImage(clipID)
 
                     GdViewerOCROriginal.DisplayFromGdPictureImage(mvarOCRClip)
+                    If prevOCRClip <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(prevOCRClip)
 
                     ' The clip is written to one fixed temp file that every new zone overwrites,
                     ' and both OCR engines below read that file.
                     _gdPictureImaging.SaveAsTIFF(clipID, OcrTargetFile, GdPicture14.TiffCompression.TiffCompressionAUTO)
+                    _gdPictureImaging.ReleaseGdPictureImage(clipID)
                     Dim defaultgdtext As String = ""
 
                     If myTextControl Is txtSimpleField1 Then
@@ -204,7 +207,7 @@ Partial Public Class frmMain
                 Do While iZone <= 5
 
                     If gdviewerminingOverview.GetRegionSelected(intRegionIDs(iZone)) Then
-                        mvarSelectedRegion = iZone
+                        mvarSelectedRegion = intRegionIDs(iZone)
                         mvarselectedzone = iZone
                         Exit Do
                     End If
@@ -276,7 +279,7 @@ Partial Public Class frmMain
                     ' OCR Anchor - Store into Miningprops.AnchorROI
                     If mvarSelectedRegion = mvarAnchorROIRegion Then
 
-                        ModuleStartUp.MiningProps.AnchorROI.X = CInt(Math.Round(CDbl(leftcoord), 0))
+                        ModuleStartUp.MiningProps.AnchorROI.X = gdviewerminingOverview.GetRegionLeftPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Y = gdviewerminingOverview.GetRegionTopPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Width = gdviewerminingOverview.GetRegionWidthPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Height = gdviewerminingOverview.GetRegionHeightPixels(mvarAnchorROIRegion)
@@ -312,7 +315,7 @@ Partial Public Class frmMain
                     Do While iZone <= 5
 
                         If gdviewerminingOverview.GetRegionSelected(intRegionIDs(iZone)) Then
-                            mvarSelectedRegion = iZone
+                            mvarSelectedRegion = intRegionIDs(iZone)
                             mvarselectedzone = iZone
                             Exit Do
                         End If
@@ -381,7 +384,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-
+            popupWarning(ex.Message)
 
         End Try
 
@@ -518,9 +521,10 @@ Partial Public Class frmMain
                 'subtract anchor left and top 
                 leftcoord = leftcoord - MiningProps.AnchorLeft
                 topcoord = topcoord - MiningProps.AnchorTop
-                ' This location is built as left:top:width:height, and in the anchor branch no
-                ' page number is appended.
+                ' This location is built as left:top:width:height; as in the mouse-up path, pages
+                ' after the first append ":page".
                 ocrlocation = "AOCR-" & ModuleStartUp.MiningProps.AnchorString & ":" & leftcoord.ToString & ":" & topcoord.ToString & ":" & width.ToString & ":" & height.ToString
+                If intCurrentPage <> 1 Then ocrlocation = ocrlocation & ":" & intCurrentPage.ToString
             Else
                 If intCurrentPage = 1 Then
                     ocrlocation = "OCR:" & leftcoord.ToString & ":" & topcoord.ToString & ":" & width.ToString & ":" & height.ToString
