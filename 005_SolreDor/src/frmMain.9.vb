@@ -52,6 +52,7 @@ Partial Public Class frmMain
             ' CCITT Group 4 is a black-and-white compression, so colour and grey detail are
             ' dropped before OCR.
             _gdPictureImaging.SaveAsTIFF(pnClip, OutputTifPath, TiffCompression.TiffCompressionCCITT4)
+            _gdPictureImaging.ReleaseGdPictureImage(pnClip)
 
 
             If ModuleStartUp.MiningProps.TextMining Then
@@ -81,8 +82,7 @@ Partial Public Class frmMain
 
 
     Private Sub gdViewerMiningOverview_MouseUp(sender As Object, e As MouseEventArgs) Handles gdviewerminingOverview.MouseUp
-        ' The empty Catch ends the handler silently on any failure, possibly after only part of
-        ' the fields were updated.
+        ' The Catch shows any failure, possibly after only part of the fields were updated.
         Try
             Dim OCR As String = ""
             Dim Top As Single
@@ -122,11 +122,14 @@ Partial Public Class frmMain
                     Dim pnClip As Integer = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, newLeft, newTop, newWidth, newHeight)
                     ' A second clone is kept for the original-view display, while pnClip is what
                     ' gets saved.
+                    Dim prevOCRClip As Integer = mvarOCRClip
                     mvarOCRClip = _gdPictureImaging.CreateClonedGdPictureImage(pnClip)
                     GdViewerOCROriginal.DisplayFromGdPictureImage(mvarOCRClip)
+                    If prevOCRClip <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(prevOCRClip)
                     ' The file name says PDF but the clip is written as TIFF, and it is
                     ' overwritten on every selection.
                     _gdPictureImaging.SaveAsTIFF(pnClip, OutputPDFPath, TiffCompression.TiffCompressionAUTO)
+                    _gdPictureImaging.ReleaseGdPictureImage(pnClip)
 
                     'AddRegion and set Colored rectangle
                     Dim regionName As String = ""
@@ -273,7 +276,7 @@ Partial Public Class frmMain
                 ' the handler exits below.
                 For i As Integer = 1 To 5
                     If gdviewerminingOverview.GetRegionSelected(intRegionIDs(i)) Then
-                        mvarSelectedRegion = i
+                        mvarSelectedRegion = intRegionIDs(i)
                         mvarselectedzone = i
                         intIndex = i
                         Exit For
@@ -331,7 +334,7 @@ Partial Public Class frmMain
                     ' are then removed and rebuilt by DisplayBoxes, and the handler exits before
                     ' any field zone is processed.
                     If mvarSelectedRegion = mvarAnchorROIRegion Then 'we changed ref
-                        ModuleStartUp.MiningProps.AnchorROI.X = left
+                        ModuleStartUp.MiningProps.AnchorROI.X = gdviewerminingOverview.GetRegionLeftPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Y = gdviewerminingOverview.GetRegionTopPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Width = gdviewerminingOverview.GetRegionWidthPixels(mvarAnchorROIRegion)
                         ModuleStartUp.MiningProps.AnchorROI.Height = gdviewerminingOverview.GetRegionHeightPixels(mvarAnchorROIRegion)
@@ -366,7 +369,7 @@ Partial Public Class frmMain
                     ' 6, which falls through to the Else below and exits.
                     For region = 1 To 5
                         If gdviewerminingOverview.GetRegionSelected(intRegionIDs(region)) Then
-                            mvarSelectedRegion = region
+                            mvarSelectedRegion = intRegionIDs(region)
                             mvarselectedzone = region
 
                             Exit For
@@ -430,6 +433,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -545,8 +549,9 @@ Partial Public Class frmMain
             If MiningProps.HasAnchorString = True Then
                 tmpX -= ModuleStartUp.MiningProps.AnchorLeft
                 tmpy -= ModuleStartUp.MiningProps.AnchorTop
-                ' Anchored zones get no page suffix here, whatever the current page.
+                ' As in the mouse-up path, pages after the first append ":page".
                 zoneLoc = "AOCR-" & ModuleStartUp.MiningProps.AnchorString & ":" & tmpX.ToString & ":" & tmpy.ToString & ":" & tmpWidth.ToString & ":" & tmpHeight.ToString
+                If intCurrentPage <> 1 Then zoneLoc = zoneLoc & ":" & intCurrentPage.ToString
             Else
                 If intCurrentPage = 1 Then
                     zoneLoc = "OCR:" & tmpX.ToString & ":" & tmpy.ToString & ":" & tmpWidth.ToString & ":" & tmpHeight.ToString
