@@ -71,6 +71,16 @@ Partial Public Class frmMain
 
             ' The panel is emptied before the dataset check, so a missing configuration leaves it
             ' blank.
+            For oldIdx As Integer = PanelIndexFile.Controls.Count - 1 To 0 Step -1
+                Dim oldCtrl As Control = PanelIndexFile.Controls(oldIdx)
+                Dim oldFont As System.Drawing.Font = Nothing
+                Dim oldImage As System.Drawing.Image = Nothing
+                If oldCtrl.Font IsNot PanelIndexFile.Font Then oldFont = oldCtrl.Font
+                If TypeOf oldCtrl Is PictureBox Then oldImage = CType(oldCtrl, PictureBox).Image
+                oldCtrl.Dispose()
+                If oldFont IsNot Nothing Then oldFont.Dispose()
+                If oldImage IsNot Nothing Then oldImage.Dispose()
+            Next
             PanelIndexFile.Controls.Clear()
 
 
@@ -90,6 +100,8 @@ Partial Public Class frmMain
             GdViewerIndexing.Cursor = Cursors.WaitCursor
 
             If IndexDataSet.Tables(0).Rows.Count = 0 Then
+                Me.Cursor = Cursors.Default
+                GdViewerIndexing.Cursor = Cursors.Default
                 Exit Sub
             End If
             For i = 0 To IndexDataSet.Tables(0).Rows.Count - 1
@@ -243,9 +255,9 @@ Partial Public Class frmMain
                                 hasComboItemValueField = True
 
                                 If fieldnameDD <> dropdownValueField Then
-                                    ComboControlIsItemValueField(EditableCount) = True
+                                    ComboControlIsItemValueField(intLoop) = True
                                 Else
-                                    ComboControlIsItemValueField(EditableCount) = False
+                                    ComboControlIsItemValueField(intLoop) = False
                                 End If
                             End If
                         End If
@@ -263,9 +275,6 @@ Partial Public Class frmMain
                             RecCount = valueDataSet.Tables(0).Rows.Count
 
                         ElseIf LCase(IndexProps.IndexDBType) = "xls" Then
-                            ' Excel sources replace the query built above, so the list always
-                            ' comes from DocType in Documents, ordered by the dropdown text field.
-                            tSQL = "SELECT Distinct DocType FROM Documents order by " & fieldnameDD & " ASC "
                             tConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & indexDBName & "; User Id=; Password="
                             valueDataSet = getDataSet(tSQL, tConnectionString, "xls")
                             RecCount = valueDataSet.Tables(0).Rows.Count
@@ -301,11 +310,10 @@ Partial Public Class frmMain
                                     FieldValue = ""
 
                                     If DataType.ToLower = "numeric" Then
-                                        ' Numeric lists always read the column named Section,
-                                        ' whatever FieldName holds, and keep only rows where it is
-                                        ' numeric.
-                                        If IsNumeric(oValueRow("Section")) Then
-                                            FieldValue = CInt(oValueRow("Section"))
+                                        ' Numeric lists read the column named by FieldName and
+                                        ' keep only rows where it is numeric.
+                                        If IsNumeric(oValueRow(FieldName)) Then
+                                            FieldValue = CInt(oValueRow(FieldName))
                                         End If
 
                                     Else
@@ -686,6 +694,7 @@ Partial Public Class frmMain
                             ISText = ""
                             OCROutput = 0
                         End If
+                        _gdPictureImaging.ReleaseGdPictureImage(imageNum)
                         IRServices.GDSetOCRROI(0, 0, 0, 0)
                         OCRString = IRServices.GDOcrClipboard(sTiffImage, 0, OCRScore, costOCR, tAllowedChars)
                         matchtext = OCRString
