@@ -82,6 +82,16 @@ Partial Public Class frmMain
             ''read in definition defined in profile
             ds = ProfileDataSet
             indexCount = 0
+            For oldIdx As Integer = PanelIndexFile.Controls.Count - 1 To 0 Step -1
+                Dim oldCtrl As Control = PanelIndexFile.Controls(oldIdx)
+                Dim oldFont As System.Drawing.Font = Nothing
+                Dim oldImage As System.Drawing.Image = Nothing
+                If oldCtrl.Font IsNot PanelIndexFile.Font Then oldFont = oldCtrl.Font
+                If TypeOf oldCtrl Is PictureBox Then oldImage = CType(oldCtrl, PictureBox).Image
+                oldCtrl.Dispose()
+                If oldFont IsNot Nothing Then oldFont.Dispose()
+                If oldImage IsNot Nothing Then oldImage.Dispose()
+            Next
             PanelIndexFile.Controls.Clear()
             ' The panel has already been cleared, so a missing profile leaves it empty.
             If IsNothing(ds) Then
@@ -99,6 +109,8 @@ Partial Public Class frmMain
             GdViewerIndexing.Cursor = Cursors.WaitCursor
             ' An empty profile produces no fields.
             If ds.Tables(0).Rows.Count = 0 Then
+                Cursor = Cursors.Default
+                GdViewerIndexing.Cursor = Cursors.Default
                 Exit Sub
             End If
             With PanelIndexFile
@@ -240,9 +252,9 @@ Partial Public Class frmMain
                                     End If
                                     useTextandValue = True
                                     If DropDownTextField <> DropDownValueField Then
-                                        ComboControlIsItemValueField(EditableCount) = True
+                                        ComboControlIsItemValueField(FindPosition) = True
                                     Else
-                                        ComboControlIsItemValueField(EditableCount) = False
+                                        ComboControlIsItemValueField(FindPosition) = False
                                     End If
                                 End If
 
@@ -257,10 +269,8 @@ Partial Public Class frmMain
                                 rowcount = dsIndex.Tables(0).Rows.Count()
                             ElseIf LCase(IndexProps.IndexDBType) = "xls" Then
 
-                                ' The xls branch replaces the query with a fixed DocType query
-                                ' ordered by DropDownTextField. It opens indexDBName, not
-                                ' IndexProps.IndexDBName as the Access branch does.
-                                mySQLstring = "SELECT Distinct DocType FROM Documents order by " + DropDownTextField + " ASC "
+                                ' The xls branch opens indexDBName, not IndexProps.IndexDBName as
+                                ' the Access branch does.
                                 SixFields = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" + indexDBName + "; User Id=; Password="
                                 dsIndex = getDataSet(mySQLstring, SixFields, "xls")
                                 rowcount = dsIndex.Tables(0).Rows.Count()
@@ -307,12 +317,12 @@ Partial Public Class frmMain
                                     For sixCount = 0 To rowcount - 1
                                         lookDownrow = dsIndex.Tables(0).Rows(sixCount)
                                         fieldName = ""
-                                        ' Numeric lists always read the "Section" column.
+                                        ' Numeric lists read the column named by myfieldName.
                                         ' Non-numeric entries are skipped, and numeric ones are
                                         ' converted with CInt, so "3.0" becomes "3".
                                         If LCase(myDataType) = "numeric" Then 'numeric fields dont have a word behind them
-                                            If IsNumeric(lookDownrow("Section")) Then
-                                                fieldName = CInt(lookDownrow("Section"))
+                                            If IsNumeric(lookDownrow(myfieldName)) Then
+                                                fieldName = CInt(lookDownrow(myfieldName))
                                             End If
                                         Else
                                             ' A comma-separated field name joins each trimmed
@@ -643,6 +653,7 @@ Partial Public Class frmMain
                                 conf2 = 0
                             End If
 
+                            _gdPictureImaging.ReleaseGdPictureImage(imageindex)
                             IRServices.GDSetOCRROI(0, 0, 0, 0)
                             ocr2 = IRServices.GDOcrClipboard(tempFile, 0, conf, MatchLocation, LimitList)
 
