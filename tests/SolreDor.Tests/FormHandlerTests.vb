@@ -25,6 +25,21 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>The Watch tab opened again shows the same watch screen; none piles up behind it.</summary>
+    <Fact>
+    Public Sub TheWatchTabOpenedTwiceKeepsOneWatchScreen()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.TabItemWatching.PerformClick()
+                      Dim watch As frmWatchFolder = f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
+                      f.btnQCViewer.PerformClick()
+                      f.TabItemWatching.PerformClick()
+                      Assert.Same(watch, f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single)
+                      Assert.Same(f.TabItemWatch, f.tabMain.SelectedTab)
+                  End Using
+              End Sub)
+    End Sub
+
     <Fact>
     Public Sub SettingsControlsChangeTheProgramsSettings()
         OnSta(Sub()
