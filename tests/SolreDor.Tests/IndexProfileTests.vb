@@ -18,11 +18,11 @@ Public Class IndexProfileTests
     End Function
 
     ''' <summary>A profile of a previous session (the editor's filepath, Client: text, DocDate: date) in the main window's settings DB.</summary>
-    Private Shared Function SavedProfile() As String
+    Private Shared Function SavedProfile(Optional fileName As String = "%filepath") As String
         Dim name As String = "Index" & Guid.NewGuid.ToString("N").Substring(0, 8), resp As String = ""
         Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password="
         Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType) VALUES ('" &
-                                 name & "', 'filepath', 'Text', '%filepath', No, 'FilePath', 'TextBox ')", conn, "access", resp), resp)
+                                 name & "', 'filepath', 'Text', '" & fileName & "', No, 'FilePath', 'TextBox ')", conn, "access", resp), resp)
         For Each f As String() In {New String() {"Client", "Text", "1"}, New String() {"DocDate", "Date", "2"}}
             Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder) VALUES ('" &
                                      name & "', '" & f(0) & "', '" & f(1) & "', Yes, '" & f(0) & "', 'TextBox', Yes, " & f(2) & ")", conn, "access", resp), resp)
@@ -134,6 +134,36 @@ Public Class IndexProfileTests
             Assert.Contains(Shown, Function(m) m.Contains("Indexed as " & dest))
             Assert.True(File.Exists(dest & "/" & profile & ".pdf"))
             Assert.Equal(1, indexed.Tables(0).Rows.Count)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+            File.Delete(pdf)
+            Directory.Delete(dest, True)
+        End Try
+    End Sub
+
+    ''' <summary>A file-name template with capitals keeps them: Invoice_%Client names the document Invoice_Acme.pdf.</summary>
+    <Fact>
+    Public Sub TheIndexedFileNameKeepsTheCaseOfItsTemplate()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile("Invoice_%Client")
+        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Directory.CreateDirectory(dest)
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.txtDocTypeDestFolder.Text = dest
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "Acme"
+                          f.btnIndexDoc2.PerformClick()
+                          Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("Indexed as " & dest))), String.Join(" / ", Shown))
+                      End Using
+                  End Sub)
+            Assert.Equal({"Invoice_Acme.pdf"}, Directory.GetFiles(dest).Select(Function(p) Path.GetFileName(p)))
         Finally
             IndexProps = index : DeleteProfile(profile)
             File.Delete(pdf)
