@@ -272,6 +272,51 @@ Public Class BatchJobTests
     End Sub
 
     ''' <summary>
+    ''' Two documents sent to QA by a profile that saves CSV and XML into one file a day, both released
+    ''' from the queue: the day's CSV has its header once and a row for each document, and the XML is whole.
+    ''' </summary>
+    <Fact>
+    Public Sub DocumentsReleasedFromQAShareOneCsvHeaderAndWriteWholeXml()
+        Dim name As String = "Export" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "first.png"), "", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "second.png"), "", "")
+        Isolated({name}, Sub()
+                             SaveINISetting(DefaultiniFile, "General", "RejectToQA", "True")
+                             SaveINISetting(DefaultiniFile, "OCR", "OCRMode", "Tesseract")
+                             SaveINISetting(App_Path() & "settings\" & name & ".ini", "Output", "SaveCSVFrequency", "2")
+                             Dim props As New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "",
+                                                              .WorkflowName = "", .TextMining = True, .QAConfidence = 60, .SaveCSV = True, .SaveXML = True}
+                             ReDim props.Fields(10)
+                             props.Fields(1).Name = "Word"
+                             props.Fields(1).zoneLocation = "OCR:80:395:230:80"
+                             MakeProfile(name, props)
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 f.txtQAFolder.Text = Path.Combine(root, "qa")
+                                 f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
+                                 Dim queue = Function() tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.EndsWith("(" & name & ")")).ToList
+                                 Assert.True(WaitFor(Function() queue().Count = 2), Statuses(name))
+                                 Assert.True(WaitFor(Function() watch.lblStartTitle.Text = "Waiting"))
+                                 watch.btnStart.PerformClick()
+                                 Do While queue().Count > 0
+                                     tree.SelectedNode = queue().First
+                                     f.btnRelease2.PerformClick()
+                                 Loop
+                             End Using
+                             Assert.Equal("Completed,Completed", Statuses(name))
+                         End Sub)
+        Dim day As String = Now.Date.ToString("yyyy-MM-dd")
+        Dim csv As String() = File.ReadAllLines(Path.Combine(outFolder, day & ".csv"))
+        Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
+        Assert.Equal({"first.png|", "second.png|"}, csv.Skip(1).Select(Function(l) l.Substring(0, l.IndexOf("|") + 1)).OrderBy(Function(l) l))
+        Assert.Equal("Index", System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Name.LocalName)
+    End Sub
+
+    ''' <summary>
     ''' A profile with the "Default" privacy workflow, Audit Infractions and send-to-QC ticked in the
     ''' window saves each document (a text PDF, a PNG, a TIFF) with its SSNs blacked out and puts it into
     ''' the QA queue (FileInfractions rows with status QC), where one is released and one rejected.
