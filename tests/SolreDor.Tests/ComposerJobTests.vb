@@ -117,6 +117,17 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
+    ''' <summary>A damaged PDF that cannot be loaded is not listed as an opened document.</summary>
+    <Fact>
+    Public Sub ADamagedPdfIsNotAddedToTheDocumentTree()
+        Dim pdf As String = Path.Combine(NewFolder(), "damaged.pdf")
+        File.WriteAllText(pdf, "%PDF-1.4 cut short")
+        WithMainWindow(Sub(f)
+                           OpenFile(f, pdf)
+                           Assert.Empty(DocNodes(f))
+                       End Sub)
+    End Sub
+
     ''' <summary>A mouse drag on the viewer between two points given in document inches.</summary>
     Private Shared Sub Drag(viewer As GdPicture14.GdViewer, left As Single, top As Single, right As Single, bottom As Single)
         Dim x1, y1, x2, y2 As Integer
