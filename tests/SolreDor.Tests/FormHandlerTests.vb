@@ -54,6 +54,26 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>SQL Server audit settings typed after the option is chosen are the ones the audit connects with.</summary>
+    <Fact>
+    Public Sub SqlServerAuditSettingsTypedAfterTheOptionReachTheAuditConnection()
+        Dim conn As String = strPrivacyAuditConn, session As IRSessionDef = IRSession
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.optDBSQL.Checked = True
+                          f.txtAuditSQLServer.Text = "auditsrv"
+                          f.txtAuditSQLDBName.Text = "audit"
+                          f.txtAuditSQLLogin.Text = "qc"
+                          f.txtAuditSQLPassword.Text = "secret"
+                          Assert.Equal("Server=auditsrv;Database=audit;User ID=qc;Password=secret;", strPrivacyAuditConn)
+                      End Using
+                  End Sub)
+        Finally
+            strPrivacyAuditConn = conn : IRSession = session
+        End Try
+    End Sub
+
     ''' <summary>A saved profile appears in the doc-type tree; clicking it opens it for editing.</summary>
     <Fact>
     Public Sub DocTypeTreeOpensASavedProfileForEditing()
