@@ -288,8 +288,8 @@ Partial Public Class clsWorkerThread
                     For i = 1 To barcodecount
                         ' Both length bounds are inclusive. With MinLength 4 and MaxLength 10,
                         ' "AB12" is kept and "AB1" is dropped. The comparison uses the document
-                        ' setting, not the reader's adjusted MaxLength.
-                        If BarList(i).Length >= DocTypePropsArray(_ThreadId).MinLength And BarList(i).Length <= DocTypePropsArray(_ThreadId).MaxLength And barConfidence(i) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
+                        ' setting; its MaxLength 0 means no limit, as for the reader.
+                        If BarList(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or BarList(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) And barConfidence(i) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
                             If DocTypePropsArray(_ThreadId).SplitIfContains And Not (DocTypePropsArray(_ThreadId).RegexPattern = "") Then
                                 If Not GetRegexExpression(DocTypePropsArray(_ThreadId).RegexPattern, BarList(i)) = "" Then
                                     mvarBarcodeResult = mvarBarcodeResult & "|" & BarList(i)

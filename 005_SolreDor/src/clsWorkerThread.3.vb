@@ -438,7 +438,7 @@ Partial Public Class clsWorkerThread
                         confirmedbarcodepositions = ""
                         confirmedbarcodeType = ""
                         For i As Integer = 0 To newPage1barcodes.Length - 1
-                            If newPage1barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And newPage1barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength Then
+                            If newPage1barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or newPage1barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) Then
                                 confirmedbarcodes += newPage1barcodes(i) & "|"
                                 confirmedConf += newbarcodeConf(i) & "|"
                                 confirmedbarcodepositions += newbarcodepositions(i) & "|"
