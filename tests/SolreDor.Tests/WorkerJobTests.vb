@@ -89,6 +89,20 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub ProfileWithoutAMaxLengthKeepsItsBarcodesAndNamesTheFileAfterThem()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "NOMAX0042", "")
+        UseMariaDBAudit()
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 0 ' no MaxLength key in the profile's INI: no upper limit
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True}, bars)
+        Assert.True(File.Exists(Path.Combine(root, "out", "NOMAX0042.pdf")))
+    End Sub
+
+    <Fact>
     Public Sub WorkerConvertsAnImageToPdfAndThePdfToTif()
         Dim root As String = NewFolder()
         Dim png As String = Path.Combine(root, "page.png"), pdf As String = Path.Combine(root, "page.pdf")
