@@ -183,6 +183,7 @@ Partial Public Class clsWorkerThread
             ' A non-zero GdPicture status means failure.
             If ModPDf.ClonePage(inPDF, inPage) Then
                 MsgBox("Error loading redaction page")
+                ModPDf.CloseDocument()
                 Return 0
             End If
             If ModPDf.SaveToFile(ClonedFileName) Then
@@ -190,6 +191,7 @@ Partial Public Class clsWorkerThread
                 ' One retry after _sleepWait milliseconds, then the page is given up with 0.
                 Threading.Thread.Sleep(_sleepWait)
                 If ModPDf.SaveToFile(ClonedFileName) Then
+                    ModPDf.CloseDocument()
                     Return 0
                 End If
             End If
@@ -241,7 +243,8 @@ Partial Public Class clsWorkerThread
                 ModPDf.CloseDocument()
                 Return matches
             Catch ex As Exception
-                ' An invalid inExpression ends here and yields 0 with no error notice.
+                ModPDf.CloseDocument()
+                NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
         Catch ex As Exception
