@@ -275,7 +275,7 @@ Partial Public Class clsWorkerThread
                     Resultcount = Resultcount + GetRegexHits(pagetext, intype, inpattern, MyListView, ipage)
                 Next
             Else
-                Resultcount = GetRegexHits(pagetext, intype, inpattern, MyListView, 1)
+                Resultcount = GetRegexHits(pagetext, intype, inpattern, MyListView, inPage)
             End If
             Return Resultcount
         Catch ex As Exception
