@@ -297,7 +297,7 @@ Partial Public Class clsWorkerThread
 
             Dim currentpatterntext As String
             currentpatterntext = inSearchtext
-            Dim reg As New System.Text.RegularExpressions.Regex(myRegex)
+            Dim reg As New System.Text.RegularExpressions.Regex(myRegex, Myoptions)
             Dim m As System.Text.RegularExpressions.Match = reg.Match(currentpatterntext)
             If m.Success Then
                 Console.WriteLine(m.Value)
