@@ -371,6 +371,7 @@ Partial Public Class clsWorkerThread
             Dim newfilename As String = Path.GetDirectoryName(strLoadPath) & "\" & Path.GetFileNameWithoutExtension(strLoadPath) & "Replaced.pdf"
             readchildtext.Save(newfilename, New SautinSoft.Document.PdfSaveOptions())
         Catch ex As Exception
+            NotifyError("    replaceredactionpatterns: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
