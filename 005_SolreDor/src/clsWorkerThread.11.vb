@@ -399,7 +399,6 @@ Partial Public Class clsWorkerThread
                 inPDF.SetFillColor(datacolor)
                 ' Black and white masks apply the redaction at once, removing the covered content.
                 inPDF.AddRedactionRegion(leftCoordinate, topCoordinate, regionWidth, regionheight, 0, 0, 0)
-                inPDF.AddSquareAnnotation(leftCoordinate, topCoordinate, regionWidth * 0.8, regionheight * 0.8, "test", "test", 2, GdPicture14.PdfAnnotationBorderStyle.PdfAnnotationBorderStyleSolid, 0, 0, 10, 0, 0, 0)
                 inPDF.ApplyRedaction()
             ElseIf inMask.ToLower.Contains("white") Then
                 datacolor = System.Drawing.Color.White
