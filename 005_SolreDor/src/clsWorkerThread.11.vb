@@ -415,6 +415,7 @@ Partial Public Class clsWorkerThread
                  regionWidth, regionheight, True, False)
             End If
         Catch ex As Exception
+            NotifyError("    PDFImageAddRedactRegion: " & ex.Message)
         End Try
     End Sub
 End Class
