@@ -64,6 +64,7 @@ Partial Public Class clsWorkerThread
             End If
 
             i = frmOCR.res
+            frmOCR.Dispose()
 
             If i > &H70000000 Then
                 WriteThreadLog("Svr_SaveToFile" & i.ToString, 1)
@@ -115,6 +116,7 @@ Partial Public Class clsWorkerThread
             Return True
 
         Catch ex As Exception
+            NsOCR.Img_Unload(ImgObj)
             DBAddException("NicomOSR", "OCRProcessing", "InitializeNicomSoft", ex.Message)
             Return False
 
