@@ -16,9 +16,6 @@ Partial Public Class clsWorkerThread
                 Or ext = ".jpg" Or ext = ".jpeg" Then
                 'reset image
                 GDImaging.ReleaseGdPictureImage(m_CurrentImage)
-                ' This releases every GdPicture image, not only m_CurrentImage, so no other image
-                ' ID may be used after this call.
-                GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
                 ' Cleared before loading so that a throwing load never leaves a released ID in
                 ' m_CurrentImage.
                 m_CurrentImage = 0
