@@ -295,9 +295,8 @@ Partial Public Class clsWorkerThread
             ' "ocr" is appended directly.
             inGDPicture.OcrPages("*", 1, "eng", ModCCP.App_Path & "ocr", "", IRSession.RenderDPI)
             _SumTime = DateTime.Now - _StartTime
-            ' TimeSpan.Minutes is the 0-59 component, not the total. A run of 1 h 2 min 5 s
-            ' reports "2 minutes, 5 secs".
-            NotifyStatus("   OCRing completed in " & _SumTime.Minutes.ToString & " minutes, " & _SumTime.Seconds.ToString & " secs")
+            ' Whole minutes include the hours, so a run of 1 h 2 min 5 s reports "62 minutes, 5 secs".
+            NotifyStatus("   OCRing completed in " & Math.Floor(_SumTime.TotalMinutes).ToString & " minutes, " & _SumTime.Seconds.ToString & " secs")
 
             Return True
 
