@@ -388,7 +388,7 @@ Partial Public Class clsWorkerThread
         'Resets the internal list of dictionaries (Keywords, Last names, First names, etc)
         _gdPictureOcr(_ThreadId).ResetSelectedDictionaries()
 
-        _gdPictureOcr(_ThreadId).AddLanguage(GdPicture14.OCRLanguage.English)
+        SetTessLanguages()
 
         'Gets or sets the global mode of the OCR engine.
         _gdPictureOcr(_ThreadId).OCRMode = GdPicture14.OCRMode.OCRModeReadSingleWord
