@@ -84,7 +84,7 @@ Partial Public Class clsWorkerThread
 
 
             If InStr(outStr, "%utctime", CompareMethod.Text) > 0 Then
-                Timestr = Format(Now, "HH:mm:ss")
+                Timestr = Format(DateTime.UtcNow, "HH:mm:ss")
                 outStr = Replace(outStr, "%utctime", Timestr, 1, -1, CompareMethod.Text)
                 WildCardReplaced = WildCardReplaced + 1
             End If
