@@ -139,10 +139,11 @@ Partial Public Class clsWorkerThread
 
             If Trim(inBarcode) <> "" Then
                 Dim tempBars() As String = Split(inBarcode, "|")
-                For j = 0 To UBound(tempBars, 1)
+                For j = 0 To Math.Min(UBound(tempBars, 1), UBound(Barcodes))
                     Barcodes(j) = tempBars(j)
                     If j >= 15 Then Exit For
                 Next
+                numBarcodes = (UBound(tempBars) + 1).ToString()
             End If
 
             If InStr(outStr, "%last", CompareMethod.Text) > 0 Then
@@ -157,14 +158,12 @@ Partial Public Class clsWorkerThread
             If Trim(inFields) <> "" Then
                 Dim temFields() As String = Split(inFields, "|")
 
-                For j = 0 To UBound(temFields, 1)
+                For j = 0 To Math.Min(UBound(temFields, 1), UBound(fields))
                     fields(j) = temFields(j)
                     If j >= 15 Then Exit For
                 Next
 
             End If
-
-            numBarcodes = (j + 1).ToString()
 
             outStr = Replace(outStr, "%NumBarcodes", numBarcodes, 1, -1, CompareMethod.Text)
 
