@@ -289,13 +289,15 @@ Partial Public Class clsWorkerThread
     ''' connection with STARTTLS. Any failure returns False without logging.
     ''' </summary>
     Public Function sendGmail(ByVal sendfile As String, ByVal txtemailTo As String, ByVal txtemailSubject As String, ByVal txtbody As String) As Boolean
+        Dim message As System.Net.Mail.MailMessage = Nothing
+        Dim SmtpMail As SmtpClient = Nothing
         Try
 
 
-            Dim message As New System.Net.Mail.MailMessage
+            message = New System.Net.Mail.MailMessage
 
 
-            Dim SmtpMail As New SmtpClient("smtp.gmail.com")
+            SmtpMail = New SmtpClient("smtp.gmail.com")
 
             message.From = New MailAddress("info@sender.example")
             message.[To].Add(txtemailTo)
@@ -319,6 +321,9 @@ Partial Public Class clsWorkerThread
 
             Return False
 
+        Finally
+            If SmtpMail IsNot Nothing Then SmtpMail.Dispose()
+            If message IsNot Nothing Then message.Dispose()
         End Try
     End Function
 
