@@ -333,10 +333,12 @@ Partial Public Class clsWorkerThread
     ''' "apikey".
     ''' </summary>
     Public Function SendgridMail(sendfile As String, blnEnableSSL As Boolean, sendto As String, subject As String, body As String, strEmailFrom As String, strCC As String) As Boolean
+        Dim msg As MailMessage = Nothing
+        Dim smtp As SmtpClient = Nothing
         Try
             Dim ProgramFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
 
-            Dim msg As New MailMessage()
+            msg = New MailMessage()
 
             If CurrentUser.EmailAddress = "" Then
                 strEmailFrom = "info@mailer.example"
@@ -388,7 +390,7 @@ Partial Public Class clsWorkerThread
             msg.Attachments.Add(attachDataSheet)
 
 
-            Dim smtp As New SmtpClient()
+            smtp = New SmtpClient()
             smtp.UseDefaultCredentials = False
 
 
@@ -407,9 +409,12 @@ Partial Public Class clsWorkerThread
             Return True
         Catch ex As Exception
             WriteThreadLog("Error Sending email through " & IREmail.SMTPServer & " for " & ControlChars.NewLine & " (" & Err.Description & ")", 1)
-            Dim msg As String = "Email Send to " & sendto & " failed: " & ex.Message
-            NotifyStatus("    " & msg)
+            Dim outMessage As String = "Email Send to " & sendto & " failed: " & ex.Message
+            NotifyStatus("    " & outMessage)
             Return False
+        Finally
+            If smtp IsNot Nothing Then smtp.Dispose()
+            If msg IsNot Nothing Then msg.Dispose()
         End Try
     End Function
 
