@@ -402,7 +402,7 @@ Partial Public Class clsWorkerThread
             smtp.Host = "smtp.sendgrid.com"
             smtp.EnableSsl = True
 
-            If blnEnableSSL Then smtp.EnableSsl = False
+            If Not blnEnableSSL Then smtp.EnableSsl = False
 
             smtp.Send(msg)
             NotifyStatus("   File sent to " & sendto)
