@@ -125,6 +125,7 @@ Partial Public Class clsWorkerThread
 
                     ' Threads 1 to 4 get a fresh GdPicturePDF; any other thread id keeps the
                     ' instance created just above.
+                    If _ThreadId >= 1 AndAlso _ThreadId <= 4 Then pdfImage.Dispose()
                     Select Case _ThreadId
                         Case 1
                             pdfImage = New GdPicturePDF()
@@ -263,6 +264,10 @@ Partial Public Class clsWorkerThread
                     ' Counted even when conversion failed, so the next pass on this item
                     ' reports ReProcessing.
                     myBatchItem.ProcessCount += 1
+                    pdfImage.CloseDocument()
+                    pdfImage.Dispose()
+                    gdPictureImaging1.Dispose()
+                    imageProc.Dispose()
 
                     If continue2 Then
                         'Begin mining process
