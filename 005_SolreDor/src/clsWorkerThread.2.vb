@@ -162,6 +162,7 @@ Partial Public Class clsWorkerThread
                             NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
                             myBatchItem.LastSteps &= "PDF2TIF,"
                             pages = ConvertPDF2TIF(pdfImage, myBatchItem, False, pgProg, pglabel, TypeDesc, strErr)
+                            myBatchItem.PageCount = pages
 
                             If pages = 0 Then
                                 DBAddException(myBatchItem.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & strErr)
