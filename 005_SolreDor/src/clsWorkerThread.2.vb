@@ -490,10 +490,14 @@ Partial Public Class clsWorkerThread
                                 ' go on to release whatever chkDocConfidence returns.
                                 If chkDocConfidence(threadPages(1).Confidence, "", "", MiningProps(_ThreadId).QAConfidence, DocTypePropsArray(_ThreadId).MandatoryZones) Or MiningProps(_ThreadId).SplitFiles Then
                                     If MiningProps(_ThreadId).SplitFiles Then
-                                        SplitandRelease(myBatchItem, CurrentUser.EmailAddress)
-                                        SplitExtractCount += pages
-                                        DeleteSourceFile(myBatchItem)
-                                        myBatchItem.Success = True
+                                        If SplitandRelease(myBatchItem, CurrentUser.EmailAddress) Then
+                                            SplitExtractCount += pages
+                                            DeleteSourceFile(myBatchItem)
+                                            myBatchItem.Success = True
+                                        Else
+                                            NotifyStatus("   File Rejected:" & strMsgboxTemp)
+                                            QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, strMsgboxTemp, SplitExtractCount)
+                                        End If
 
                                     ElseIf DocTypePropsArray(_ThreadId).SplitEveryN Then
                                         If SplitEveryN(myBatchItem, CurrentUser.EmailAddress) Then
