@@ -470,7 +470,8 @@ Partial Public Class clsWorkerThread
                             End If
 
                             ' A failed read only sends the file to QA. Flow goes on, so the
-                            ' source delete and the workflow or release step below still run.
+                            ' source delete and the workflow or stamp step below still run; the
+                            ' final plain release skips mined files.
                             If readOK = False Then
                                 Dim strErrors As String = "Text Mining Confidence " & threadPages(1).Confidence & " is below set confidence of " & MiningProps(_ThreadId).QAConfidence.ToString
                                 NotifyStatus("   " & strErrors)
@@ -576,7 +577,7 @@ Partial Public Class clsWorkerThread
                                 ReleaseFile(myBatchItem, myBatchItem.sourcefile, strReleaseErr, "", "", 1)
                                 myBatchItem.Success = True
                                 DeleteSourceFile(myBatchItem)
-                            ElseIf myBatchItem.Success = False Then
+                            ElseIf myBatchItem.Success = False And Not MiningProps(_ThreadId).TextMining And Not MiningProps(_ThreadId).BarcodeMining Then
                                 ReleaseFile(myBatchItem, myBatchItem.PDFFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
                                 myBatchItem.Success = True
                                 DeleteSourceFile(myBatchItem)
