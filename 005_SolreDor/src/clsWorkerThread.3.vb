@@ -210,7 +210,7 @@ Partial Public Class clsWorkerThread
             gdpicp.CloseDocument()
             gdpicp.Dispose()
 
-            ThreadSaveImagetoPDF = True
+            ThreadSaveImagetoPDF = (gdstat2 = GdPictureStatus.OK)
 
         Catch ex As Exception
             ThreadSaveImagetoPDF = False
