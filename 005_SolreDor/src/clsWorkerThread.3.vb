@@ -488,7 +488,7 @@ Partial Public Class clsWorkerThread
                 ' pattern uses a %bar token. Without one, any barcodes are accepted.
                 If InStr(MiningProps(_ThreadId).FileRenameString, "%bar") > 0 Or InStr(MiningProps(_ThreadId).FolderString, "%bar") > 0 Then
                     If Not threadPages(1).Barcodes = "" Then
-                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > newPage1barcodes.Length Then
+                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Split(threadPages(1).Barcodes, "|").Length Then
                             strMessage = "Not enough Barcodes were found on Page 1"
                             ValidateBarcodeExtractions = False
                             Exit Function
