@@ -716,7 +716,7 @@ Partial Public Class clsWorkerThread
             RejectFile = True
 
         Catch ex As Exception
-            ModDB.DBAddException(thisGUID, "ReleaseRejected", RejectFile, ex.Message)
+            ModDB.DBAddException(thisGUID, "ReleaseRejected", "RejectFile", ex.Message)
             RejectFile = False
         End Try
     End Function
