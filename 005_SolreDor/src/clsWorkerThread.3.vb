@@ -748,8 +748,7 @@ Partial Public Class clsWorkerThread
                 Dim result As GdPictureStatus = gdpicconvert.LoadFromFile(inFile, DocumentFormat.DocumentFormatDOCX)
 
                 If result = GdPictureStatus.OK Then
-                    gdpicconvert.SaveAsPDF(outpdf, PdfConformance.PDF)
-                    Return True
+                    Return gdpicconvert.SaveAsPDF(outpdf, PdfConformance.PDF) = GdPictureStatus.OK
                 Else
                     Return False
                 End If
