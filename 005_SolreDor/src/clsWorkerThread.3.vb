@@ -760,10 +760,12 @@ Partial Public Class clsWorkerThread
     End Function
 
     Public Function ConvertImage2PDF(ByVal inImage As String, ByVal OutPDF As String, ByRef outPageCount As Integer) As Boolean
+        Dim gdpictemp As New GdPictureImaging()
+        Dim i As Integer
         Try
-            Dim gdpictemp As New GdPictureImaging()
             Dim pgCnt As Integer
-            Dim i = gdpictemp.CreateGdPictureImageFromFile(inImage)
+            Dim gdStat As GdPictureStatus
+            i = gdpictemp.CreateGdPictureImageFromFile(inImage)
             pgCnt = gdpictemp.GetPageCount(i)
             ' The page count is returned before conversion, so the caller gets it even when the
             ' conversion later fails.
@@ -783,14 +785,14 @@ Partial Public Class clsWorkerThread
             ' A multipage image goes through the multipage TIFF route. A single page is saved
             ' directly.
             If pgCnt > 1 Then
-                gdpictemp.PdfCreateFromMultipageTIFF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdpictemp.PdfCreateFromMultipageTIFF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             Else
-                gdpictemp.SaveAsPDF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdpictemp.SaveAsPDF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             End If
 
             gdpictemp.ReleaseGdPictureImage(i)
 
-            If gdpictemp.GetStat = GdPictureStatus.OK Then
+            If gdStat = GdPictureStatus.OK Then
                 Return True
             Else
                 Return False
@@ -798,7 +800,10 @@ Partial Public Class clsWorkerThread
 
         Catch ex As Exception
             NotifyError("ConvertImage2PDF" & ex.ToString)
+            If i <> 0 Then gdpictemp.ReleaseGdPictureImage(i)
             Return False
+        Finally
+            gdpictemp.Dispose()
         End Try
     End Function
 
