@@ -125,6 +125,17 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub WorkerReportsAnImageItCouldNotWriteAsPdf()
+        Dim root As String = NewFolder()
+        Dim png As String = Path.Combine(root, "page.png")
+        MakePage(png, "", "Page one")
+        Dim worker As New clsWorkerThread(1)
+        Dim pages As Integer
+        ' the image reads, but its PDF cannot be written where there is no folder
+        Assert.False(worker.ConvertImage2PDF(png, Path.Combine(root, "no such folder", "page.pdf"), pages))
+    End Sub
+
+    <Fact>
     Public Sub WorkerReadsTheTextOfAZoneAndNamesTheReleasedFileAfterIt()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
