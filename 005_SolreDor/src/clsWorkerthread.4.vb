@@ -43,7 +43,7 @@ Partial Public Class clsWorkerThread
 
 
             If strInFile <> "" Then
-                Dim oGdImaging As New GdPicture14.GdPictureImaging
+                Using oGdImaging As New GdPicture14.GdPictureImaging
                 Dim outFile As String = inDocItem.ImageFile
                 Dim BlankRatio As Single
                 Dim whiteCount As Single
@@ -243,6 +243,7 @@ Partial Public Class clsWorkerThread
                     ' 0 signals that the PDF could not be opened.
                     Return 0
                 End If
+                End Using
 
 
             Else
@@ -270,7 +271,7 @@ Partial Public Class clsWorkerThread
         Try
             Dim strInFile As String = inDocItem.sourcefile
             If strInFile <> "" Then
-                Dim oGdImaging As New GdPicture14.GdPictureImaging
+                Using oGdImaging As New GdPicture14.GdPictureImaging
                 Dim outFile As String = Temp_Path() & inDocItem.GUIID.ToString & ".tif"
                 Dim BlankRatio As Single
                 Dim whiteCount As Single
@@ -397,6 +398,7 @@ Partial Public Class clsWorkerThread
                     NotifyStatus("   Can't open TIF file: " & strInFile & ControlChars.NewLine & " " & oGdImaging.GetStat.ToString)
                     Return 0
                 End If
+                End Using
             Else
                 NotifyStatus("   No File available to Enhance.")
             End If
