@@ -94,7 +94,7 @@ Partial Public Class clsWorkerThread
                         ' during the loop.
                         Application.DoEvents()
                         If _extractimages Then
-                            If oGdPDF.GetEmbeddedFileCount > 1 Then
+                            If oGdPDF.GetPageImageCount > 1 Then
                                 NotifyStatus("Warning: More than 1 image found on page " & pagenum.ToString)
                             End If
                             ' Only the first embedded image is taken, even when the warning above
