@@ -173,6 +173,7 @@ Partial Public Class clsWorkerThread
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             ' Share of white exceeding black, e.g. 990000 white and 10000 black
                             ' give (990000 - 10000) / 990000, about 0.99. Higher means emptier.
                             BlankRatio = (whiteCount - blackCount) / whiteCount
@@ -357,6 +358,7 @@ Partial Public Class clsWorkerThread
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             BlankRatio = (whiteCount - blackCount) / whiteCount
                             threadPages(pagenum).BlankRatio = BlankRatio
                         Else
