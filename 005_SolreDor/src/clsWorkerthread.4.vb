@@ -388,13 +388,12 @@ Partial Public Class clsWorkerThread
 
                     oGdImaging.ReleaseGdPictureImage(hNewImage) ' When finished, release the Bitmap object to free memory.
                     oGdImaging.ReleaseGdPictureImage(hOrigImage) ' When finished, release the Bitmap object to free memory.
-                    ' ImageFile is set before the page count check below.
-                    inDocItem.ImageFile = outFile
                     If pageindex <> PageCount Then
                         NotifyError("   ***Error: PDF Rendering page count " & pageindex.ToString & " does not match inbound page count " & PageCount.ToString)
                         outFile = ""
 
                     End If
+                    inDocItem.ImageFile = outFile
 
                 Else
                     NotifyStatus("   Can't open TIF file: " & strInFile & ControlChars.NewLine & " " & oGdImaging.GetStat.ToString)
