@@ -649,7 +649,6 @@ Partial Public Class clsWorkerThread
                                     Else
                                         errorString = "No barcodes found on page " & startPage.ToString & " when expected every " & countpages.ToString & " pages."
                                     End If
-                                    errorString = "No barcode on page " & startPage.ToString & " when expecting every " & countpages.ToString & " pages."
                                     RejectFile(inDocument, strNewName, Errordesc, errorString)
 
                                     NotifyStatus("   " & errorString)
