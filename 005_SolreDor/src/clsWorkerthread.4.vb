@@ -670,10 +670,7 @@ Partial Public Class clsWorkerThread
                                     ModDB.dbUpdateDocumentBarMining(strGUID, strRegexData, OCRConfidence, strRenamefield, strFolderfield)
                                 End If
                             End If
-                        End If
-
-
-                        If MiningProps(_ThreadId).TextMining Then
+                        ElseIf MiningProps(_ThreadId).TextMining Then
                             If SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, False) Then
                                 System.Threading.Thread.Sleep(300)
                                 If MiningProps(_ThreadId).TextMining Then
