@@ -107,7 +107,7 @@ Partial Public Class clsWorkerThread
                 End If
 
                 icounter = 0
-                icounter = strZoneList.Split("|").Length
+                icounter = barcodeString.Split("|").Length
                 ' This can only be true when page 1 is inside the loop, that is, when no separator
                 ' page was removed.
                 If i = 1 And icounter < DocTypePropsArray(_ThreadId).ExpectedBarcodeCount Then
