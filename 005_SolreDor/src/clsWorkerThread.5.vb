@@ -268,15 +268,14 @@ Partial Public Class clsWorkerThread
             Dim regexString As String = ""
 
 
-            newPDF.SetAuthor(CurrentUser.UserName)
-            newPDF.SetTitle(fileName)
-            newPDF.SetProducer("LanmeRix LLC")
-
             If PDFSettings.SaveToPDFA Then
                 newPDF.NewPDF(GdPicture14.PdfConformance.PDF_A_1a)
             Else
                 newPDF.NewPDF()
             End If
+            newPDF.SetAuthor(CurrentUser.UserName)
+            newPDF.SetTitle(fileName)
+            newPDF.SetProducer("LanmeRix LLC")
 
             If _PDFMono Then
                 docPDF.LoadFromFile(inThreadDoc.MonoPDF, False)
