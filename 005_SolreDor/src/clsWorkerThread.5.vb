@@ -452,7 +452,7 @@ Partial Public Class clsWorkerThread
             ' The value passed in is discarded. Only the confidence check below decides rejection.
             blnRejectFile = False
             Dim iQAconf As Integer
-            If Not threadPages(startpage).Confidence = "" Then
+            If Not threadPages(originalStartPage).Confidence = "" Then
                 iQAconf = ModDB.GetDataKey(threadPages(originalStartPage).Confidence, 0, "|")
                 ' Barcode mining is compared against the document type threshold. Other mining is
                 ' compared against the QAConfidence value of MiningProps.
