@@ -483,7 +483,7 @@ Partial Public Class clsWorkerThread
                     ' ".rejected" is added after the original extension, for example a.pdf becomes
                     ' a.pdf.rejected.
                     If IRSession.RejectToSource Then NewRBFile = MiningProps(_ThreadId).SourceFolder & "\" & Path.GetFileNameWithoutExtension(FoutPath) & Path.GetExtension(FoutPath) & ".rejected"
-                    ModDB.DBAddDocumentProcessed(NewRBFile, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newDocID, inThreadDoc.GUIID, endpage - startpage, "", "PDFImage", "Split And Saved", "qc")
+                    ModDB.DBAddDocumentProcessed(NewRBFile, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newDocID, inThreadDoc.GUIID, (endpage - startpage) + 1, "", "PDFImage", "Split And Saved", "qc")
                     If MiningProps(_ThreadId).TextMining Then
                         ModDB.dbUpdateDocumentOCRMining(newDocID, threadPages(originalStartPage).RegexResults, threadPages(originalStartPage).Confidence, MiningProps(_ThreadId).FileRenameString, "")
                     ElseIf MiningProps(_ThreadId).BarcodeMining Then
