@@ -66,7 +66,10 @@ Partial Public Class clsWorkerThread
                     myFolname = GetDataKey(strBarcodes, 0, "|")
 
                     myFolname = Path.GetDirectoryName(myFolname)
-                    If Not Directory.Exists(myFolname) Then dbUpdateDocumentStatus(mvarGUIID, "Rejected", "The Destination directory does not exist.", 0)
+                    If Not Directory.Exists(myFolname) Then
+                        dbUpdateDocumentStatus(mvarGUIID, "Rejected", "The Destination directory does not exist.", 0)
+                        Return False
+                    End If
 
                     tmpStr = tmpStr.Replace("%qrfolder", myFolname)
                     If tmpStr.ToLower.Contains("%barpath") Then
