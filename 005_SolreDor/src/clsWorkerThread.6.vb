@@ -138,9 +138,12 @@ Partial Public Class clsWorkerThread
 
             End If
             If ThreadFileInUse(infile) Then
+                Thread.Sleep(500)
                 If ThreadFileInUse(infile) Then
                     mvarExceptionCount += 1
                     DBAddException(mvarGUIID, "FileInUse", "Open File", "File Is In use by another process")
+                    dbUpdateDocumentStatus(mvarGUIID, "Rejected", "File Is In use by another process", 0)
+                    Return False
                 Else
 
                     MoveFile(infile, outDestPath)
