@@ -362,7 +362,7 @@ Partial Public Class clsWorkerThread
                 End If
                 inTextMined = Path.GetFileName(outpath) & "|" & inTextMined
                 If inBarcodes <> "" Then inTextMined &= inBarcodes
-                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader Then
+                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader And strWriteText.BaseStream.Length = 0 Then
                     strWriteText.WriteLine(strFields)
                 End If
 
