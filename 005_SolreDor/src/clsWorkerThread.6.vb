@@ -388,17 +388,24 @@ Partial Public Class clsWorkerThread
                 End If
 
 
-                Dim xmlWriteText As StreamWriter
+                Dim priorXML As String = ""
+                If DocTypePropsArray(_ThreadId).SaveCSVFrequency <> 0 AndAlso File.Exists(XMLPath) Then
+                    priorXML = File.ReadAllText(XMLPath).Replace("</Index>", "").TrimEnd()
+                End If
 
-                xmlWriteText = File.CreateText(XMLPath)
-                xmlWriteText.WriteLine("<?xml version=""1.0"" ?>")
-                xmlWriteText.WriteLine("<Index>")
+                Using xmlWriteText As StreamWriter = File.CreateText(XMLPath)
+                If priorXML = "" Then
+                    xmlWriteText.WriteLine("<?xml version=""1.0"" ?>")
+                    xmlWriteText.WriteLine("<Index>")
+                Else
+                    xmlWriteText.WriteLine(priorXML)
+                End If
                 Dim Cnt As Integer = 0
-                For i As Integer = 1 To fldCount
+                For i As Integer = 0 To Math.Min(fldCount, fldnames.Length) - 1
                     xmlLine = "<index" & (Cnt + 1)
                     If Not IsNothing(fldnames(i)) Then
                         If fldnames(i).ToLower = "filepath" Then valnames(i) = outpath
-                        xmlLine &= " name=" & Chr(34) & fldnames(i) & Chr(34) & ">" & valnames(i)
+                        xmlLine &= " name=" & Chr(34) & System.Security.SecurityElement.Escape(fldnames(i)) & Chr(34) & ">" & System.Security.SecurityElement.Escape(valnames(i))
                         xmlLine &= "</index" & (Cnt + 1) & ">"
                         xmlWriteText.WriteLine(xmlLine)
                         Cnt = Cnt + 1
@@ -408,9 +415,10 @@ Partial Public Class clsWorkerThread
                 Next
                 xmlWriteText.WriteLine("</Index>")
                 xmlWriteText.Close()
+                End Using
             End If
         Catch ex As Exception
-
+            NotifyError("    Index data export failed: " & ex.Message)
         End Try
     End Sub
 
