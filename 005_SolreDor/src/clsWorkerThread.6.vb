@@ -442,7 +442,7 @@ Partial Public Class clsWorkerThread
 
 
             newImage = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(Indoc.ImageFile)
-            Dim srcPage As Integer
+            Dim srcPage, firstPage As Integer
             For i = 1 To _gdPictureImaging(_ThreadId).GetPageCount(newImage)
                 _gdPictureImaging(_ThreadId).SelectPage(newImage, CInt(i))
                 srcPage = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImage(newImage)
@@ -458,6 +458,7 @@ Partial Public Class clsWorkerThread
 
                 If i = 1 Then
                     tifimage = _gdPictureImaging(_ThreadId).TiffCreateMultiPageFromGdPictureImage(srcPage)
+                    firstPage = srcPage
                 Else
                     _gdPictureImaging(_ThreadId).TiffAppendPageFromGdPictureImage(tifimage, srcPage)
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(srcPage)
@@ -476,6 +477,7 @@ Partial Public Class clsWorkerThread
             _gdPictureImaging(_ThreadId).PdfCreateFromMultipageTIFF(tifimage, MonoPDF, False, "ImageRamp", "Sample Imaging Co", "", "", "")
 
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(tifimage)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(firstPage)
 
             Indoc.MonoFile = MonoTIF
             Indoc.MonoPDF = MonoPDF
