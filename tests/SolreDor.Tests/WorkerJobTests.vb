@@ -103,6 +103,29 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub DailyIndexFilesHoldOneHeaderAndAnEntryForEveryReleasedFile()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "one.png"), "DAY0001", "")
+        MakePage(Path.Combine(inFolder, "two.png"), "DAY0002", "")
+        UseMariaDBAudit()
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        bars.SaveCSVFrequency = 2 ' one CSV and one XML a day
+        Dim outFolder As String = Path.Combine(root, "out")
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = outFolder,
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True,
+                 .SaveCSV = True, .SaveXML = True}, bars)
+        Assert.Equal(2, Directory.GetFiles(outFolder, "*.pdf").Length)
+        Dim csv As String() = File.ReadAllLines(Directory.GetFiles(outFolder, "*.csv").Single)
+        Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
+        Assert.Equal(3, csv.Length)
+        Dim xml = System.Xml.Linq.XDocument.Load(Directory.GetFiles(outFolder, "*.xml").Single)
+        Assert.Equal(2, xml.Root.Elements("index1").Count)
+    End Sub
+
+    <Fact>
     Public Sub WorkerConvertsAnImageToPdfAndThePdfToTif()
         Dim root As String = NewFolder()
         Dim png As String = Path.Combine(root, "page.png"), pdf As String = Path.Combine(root, "page.pdf")
