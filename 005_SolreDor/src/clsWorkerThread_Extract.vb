@@ -46,10 +46,10 @@ Partial Public Class clsWorkerThread
 
 
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
+        Dim inImg As New GdPictureImaging
+        Dim ocrPagePDF As New GdPicturePDF
         Try
             Dim pgImageID As Integer
-            Dim inImg As New GdPictureImaging
-            Dim ocrPagePDF As New GdPicturePDF
 
             Dim inPage As Integer
             Dim outpage As Integer
@@ -86,6 +86,10 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
+        Finally
+            ocrPagePDF.CloseDocument()
+            ocrPagePDF.Dispose()
+            inImg.Dispose()
         End Try
     End Function
 
