@@ -63,14 +63,14 @@ Partial Public Class clsWorkerThread
                 System.Windows.Forms.Application.DoEvents()
                 inPDF.SelectPage(inPage)
                 pgImageID = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
-                ' CCITT4 is bilevel, so the engine always receives a black-and-white TIFF. The
-                ' same temp file is overwritten for every page.
-                inImg.SaveAsTIFF(pgImageID, Temp_Path() & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
+                ' CCITT4 is bilevel, so the engine always receives a black-and-white TIFF. Each
+                ' thread's temp file is overwritten for every page.
+                inImg.SaveAsTIFF(pgImageID, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 inImg.ReleaseGdPictureImage(pgImageID)
 
                 ' If OCR fails, the page is left as rendered and the loop moves on.
-                If Me.OCRNicom(Temp_Path() & "\ocrClip.tif", Temp_Path() & "\ocrpage.pdf") Then
-                    ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage.pdf", True)
+                If Me.OCRNicom(Temp_Path() & "\ocrClip" & _ThreadId & ".tif", Temp_Path() & "\ocrpage" & _ThreadId & ".pdf") Then
+                    ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage" & _ThreadId & ".pdf", True)
                     inPDF.ClonePage(ocrPagePDF, 1)
                     ' The OCR page was appended last, so swapping it into place and deleting the
                     ' last page keeps the page count unchanged, which keeps the loop bound
