@@ -78,7 +78,6 @@ Partial Public Class clsWorkerThread
                     inPDF.SwapPages(inPage, inPDF.GetPageCount())
                     inPDF.DeletePage(inPDF.GetPageCount())
                     ocrPagePDF.CloseDocument()
-                    inImg.ReleaseGdPictureImage(pgImageID)
                 End If
             Next
 
