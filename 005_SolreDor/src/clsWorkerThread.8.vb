@@ -17,7 +17,7 @@ Partial Public Class clsWorkerThread
             TotalWordCount = Regex.Matches(Inword, "\S+").Count
             If Not (Inword.Contains(" ")) Then
                 fullBlock = True
-                TotalWordCount = 1
+                TotalWordCount = 0
             End If
             If TotalWordCount > 4000 Then
                 TotalWordCount = 1
@@ -31,8 +31,7 @@ Partial Public Class clsWorkerThread
             Dim LineCnt As Integer = IROCR(_ThreadId).Blk_getLineCnt(inBlock)
             Dim LineText As String = ""
             ' With no space in Inword, only words equal to or starting with Inword count, ignoring
-            ' case. Only the first such word on each line counts. The divisor stays 1, so matches
-            ' on several lines add up rather than average.
+            ' case. Only the first such word on each line counts, and the matches are averaged.
             If fullBlock = True Then
 
                 For line = 0 To LineCnt - 1
@@ -48,6 +47,7 @@ Partial Public Class clsWorkerThread
                                 TopQuality = Quality
                             End If
                             TotalQuality += Quality
+                            TotalWordCount = TotalWordCount + 1
 
                             Exit For
                         End If
@@ -74,8 +74,8 @@ Partial Public Class clsWorkerThread
                 Next
             End If
             ' / is floating division and storing it back in an Integer rounds to nearest, half to
-            ' even: 250 / 3 = 83.33 gives 83. A zero divisor makes the conversion throw, and the
-            ' catch returns 0.
+            ' even: 250 / 3 = 83.33 gives 83. With nothing counted the result is 0.
+            If TotalWordCount = 0 Then TotalWordCount = 1
             TotalQuality = TotalQuality / TotalWordCount
 
             ' Averages above 101 are reported as 0, the same value the catch returns.
