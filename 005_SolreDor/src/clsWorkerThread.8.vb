@@ -178,15 +178,17 @@ Partial Public Class clsWorkerThread
                     zoneResults = inFields(i).zoneLocation
                     If zoneResults.Length > 0 Then
 
-                        ' GetZoneLocations takes the page ByRef, so a sixth field in the zone
-                        ' string sets PageCnt itself, and with it the page selected below and the
-                        ' loop position. "last" gives 99 and a number gives that page.
-                        GetZoneLocations(CStr(inFields(i).zoneLocation), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, PageCnt, aLeft, aTop)
+                        ' A sixth field in the zone string sets zonePage, and with it the page
+                        ' selected below but not the loop position. "last" gives 99, taken as the
+                        ' image's last page, and a number gives that page.
+                        Dim zonePage As Integer = PageCnt
+                        GetZoneLocations(CStr(inFields(i).zoneLocation), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, zonePage, aLeft, aTop)
+                        If zonePage = 99 Then zonePage = _gdPictureImaging(_ThreadId).GetPageCount(ThreadImage(_ThreadId))
 
 
                         zoneArray = Split(zoneResults, ":")
 
-                        _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), PageCnt)
+                        _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), zonePage)
                         Dim w As Double = _gdPictureImaging(_ThreadId).GetWidth(ThreadImage(_ThreadId))
                         Dim h As Double = _gdPictureImaging(_ThreadId).GetHeight(ThreadImage(_ThreadId))
                         ' Only the left edge is checked, and only a warning is logged; the zone is
