@@ -150,6 +150,7 @@ Partial Public Class clsWorkerThread
         Dim tiffZoneFile As String
         Dim ZoneTop, ZoneLeft, ZoneWidth, ZoneHeight As Single
         Dim PageCnt As Integer = 1
+        Dim srcLoaded, zoneLoaded As Boolean
         Try
 
             Dim i As Integer = 1
@@ -168,6 +169,7 @@ Partial Public Class clsWorkerThread
             aLeft = MiningProps(_ThreadId).AnchorLeft
             aTop = MiningProps(_ThreadId).AnchorTop
             ThreadImage(_ThreadId) = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(inFile)
+            srcLoaded = True
             ' Only page 1 is cut unless SplitFiles is set.
             If Not (MiningProps(_ThreadId).SplitFiles) Then
                 pagecount = 1
@@ -197,22 +199,27 @@ Partial Public Class clsWorkerThread
                             NotifyError("   Warning, OCR zone location is out of the pages boundary: Page" + PageCnt.ToString + ":" + Path.GetFileName(inFile))
                         End If
                         ImageID(_ThreadId) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ThreadImage(_ThreadId), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight)
+                        zoneLoaded = True
 
                         tiffZoneFile = "Thread" + _ThreadId.ToString + "\Page" + PageCnt.ToString + "Zone" + i.ToString + ".tif"
                         ' CCITT Group 4 is a bilevel encoding.
                         _gdPictureImaging(_ThreadId).SaveAsTIFF(ImageID(_ThreadId), ModCCP.Temp_Path + "\" + tiffZoneFile, GdPicture14.TiffCompression.TiffCompressionCCITT4)
                         _gdPictureImaging(_ThreadId).TiffCloseMultiPageFile(ImageID(_ThreadId))
                         _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+                        zoneLoaded = False
                     End If
 
                 Next
             Next
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
+            srcLoaded = False
 
             StoreOCRZoneFiles = True
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   StoreOCRZoneFiles:" + st.GetFrame(0).GetFileLineNumber.ToString + ex.Message)
+            If zoneLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+            If srcLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
             Return False
         End Try
     End Function
