@@ -229,6 +229,7 @@ Partial Public Class clsWorkerThread
     ''' strOCRConfidence already holds, and pagecount still returns the full page count.
     ''' </summary>
     Private Function ReadPDFTextMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As ModuleStartUp.structTextMining, ByRef strOCRConfidence As String) As Boolean
+        Dim gdpPDF As New GdPicture14.GdPicturePDF
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
             Dim x, y, PageCnt As Integer
@@ -239,7 +240,6 @@ Partial Public Class clsWorkerThread
             Dim tmpX(5) As Integer
             Dim tmpY(5) As Integer
             Dim tmpH(5) As Integer
-            Dim gdpPDF As New GdPicture14.GdPicturePDF
             Dim CharString As String
             CharString = ""
             If _OCRisNumeric = True Then
@@ -315,6 +315,8 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   ReadPDFTextMiningZones:" + st.GetFrame(0).GetFileLineNumber.ToString + ex.Message)
+            gdpPDF.CloseDocument()
+            gdpPDF.Dispose()
             Return False
         End Try
     End Function
