@@ -309,6 +309,7 @@ Partial Public Class clsWorkerThread
                 Next
                 NotifyStatus("   Page " + PageCnt.ToString + ":" + threadPages(PageCnt).RegexResults + ",(" + threadPages(PageCnt).Confidence + ")")
             Next
+            GDImaging.ReleaseGdPictureImage(pdfHandle)
             gdpPDF.CloseDocument()
             gdpPDF.Dispose()
             Return True
