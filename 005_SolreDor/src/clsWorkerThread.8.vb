@@ -279,8 +279,8 @@ Partial Public Class clsWorkerThread
                 threadPages(PageCnt).TesseractOCR = ""
                 threadPages(PageCnt).LanmeRixOCR = ""
                 threadPages(PageCnt).OCRText = ""
-                ' Inches here, so page size over rendered pixel size gives inches per pixel. The
-                ' zone loop switches the unit to points, so this is set again for each page.
+                ' Inches here, so page size over rendered pixel size gives inches per pixel, and
+                ' the zone areas below are read in inches too.
                 gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
                 ' An 8.5 in wide page rendered 1700 px wide gives 0.005 in per pixel.
                 xMult = gdpPDF.GetPageWidth / GDImaging.GetWidth(pdfHandle)
@@ -297,7 +297,7 @@ Partial Public Class clsWorkerThread
                         tmpy1 = y * yMult
                         tmpx2 = width(_ThreadId) * xMult
                         tmpy2 = height(_ThreadId) * yMult
-                        gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint)
+                        gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
 
                         If gdpPDF.GetPageTextArea(tmpx1, tmpy1, tmpx2, tmpy2).Length > 0 Then
                             strOCRConfidence = strOCRConfidence + "100|"
