@@ -233,6 +233,7 @@ Partial Public Class clsWorkerThread
             Return filc
 
         Catch exj As Exception
+            WriteThreadLog("CollectFiles: " & Path.Combine(inpath, relativePath) & " - " & exj.Message, 1)
             Return 0
         End Try
 
