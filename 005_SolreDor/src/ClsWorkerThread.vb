@@ -242,13 +242,14 @@ Partial Public Class clsWorkerThread
 
     ''' <summary>
     ''' Turns each pending job row into at most one batch item and returns how many were added. It
-    ''' returns 0 when the query yields no table or no rows, or when any exception occurs.
+    ''' returns 0 when the query yields no table or no rows; an exception logs and returns the
+    ''' count so far.
     ''' </summary>
     Public Shared Function CollectDITCFiles() As Integer
 
+        Dim filc As Integer = 0
         Try
             Dim aBatchItem As New BatchItems
-            Dim filc As Integer = 0
             Dim ds As DataSet = New DataSet
             Dim resultsID As Integer
             Dim strWorkOrderFile As String = ""
@@ -441,7 +442,8 @@ Partial Public Class clsWorkerThread
             Return filc
 
         Catch exj As Exception
-            Return 0
+            WriteThreadLog("CollectDITCFiles: " & exj.Message, 1)
+            Return filc
         End Try
     End Function
 
