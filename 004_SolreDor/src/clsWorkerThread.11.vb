@@ -308,7 +308,7 @@ Partial Public Class clsWorkerThread
 
                         '*** Moved here from directly after Sort - The only reason..  Writing results to barcode variables... No Biggie...
                         If BarList(I).Length >= DocTypePropsArray(_ThreadId).MinLength And
-                                    BarList(I).Length <= DocTypePropsArray(_ThreadId).MaxLength And
+                                    (DocTypePropsArray(_ThreadId).MaxLength = 0 Or BarList(I).Length <= DocTypePropsArray(_ThreadId).MaxLength) And
                                     barConfidence(I) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
                             If DocTypePropsArray(_ThreadId).SplitIfContains = True And Not IsNothing(DocTypePropsArray(_ThreadId).SplitOnCOntainingString) Then
                                 ' Here the whole term, including any "|", must appear in the

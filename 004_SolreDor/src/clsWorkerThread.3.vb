@@ -353,7 +353,7 @@ Partial Public Class clsWorkerThread
                         ' The length limits are inclusive. The trailing empty element from the
                         ' split above has length 0, so it is dropped and counted in minmaxReject
                         ' whenever MinLength is above 0.
-                        If Barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And Barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength Then
+                        If Barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or Barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) Then
                             newBarcodes &= Barcodes(i) & "|"
                             newConfidence &= Confidences(i) & "|"
                             newPositions &= BarcodePositions(i) & "|"
