@@ -444,7 +444,7 @@ Partial Public Class clsWorkerThread
 
                     straccepbar = "" : straccepConf = "" : straccepLoc = "" : straccepType = ""
                     For i = 0 To strArr.Length - 1
-                        If (strArr(i).Length >= DocTypePropsArray(_ThreadId).MinLength And strArr(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) Then
+                        If (strArr(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or strArr(i).Length <= DocTypePropsArray(_ThreadId).MaxLength)) Then
                             straccepbar += strArr(i) & "|"
                             straccepConf += strArrConf(i) & "|"
                             straccepLoc += strArrBarLocations(i) & "|"
