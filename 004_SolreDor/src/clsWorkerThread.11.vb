@@ -613,6 +613,7 @@ Partial Public Class clsWorkerThread
             If outPDF0.ClonePage(inPDF, inPage) <> GdPictureStatus.OK Then
                 ' Shows a modal box and stops the search with 0 hits.
                 MsgBox("Error loading redaction page")
+                outPDF0.CloseDocument()
                 Return 0
             End If
             If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
@@ -620,6 +621,7 @@ Partial Public Class clsWorkerThread
                 ' One retry after _sleepWait milliseconds. A second failure returns 0.
                 Threading.Thread.Sleep(_sleepWait)
                 If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
+                    outPDF0.CloseDocument()
                     Return 0
                 End If
             End If
@@ -692,6 +694,8 @@ CHRDLG:
                 outPDF0.CloseDocument()
                 Return fcount
             Catch ex As Exception
+                outPDF0.CloseDocument()
+                NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
 
