@@ -730,7 +730,7 @@ CHRDLG:
                     TotalCount += GetRegexHits(PageSTring, intype, inpattern, MyListView, k)
                 Next
             Else
-                TotalCount = GetRegexHits(PageSTring, intype, inpattern, MyListView, 1)
+                TotalCount = GetRegexHits(PageSTring, intype, inpattern, MyListView, inPage)
             End If
             Return TotalCount
         Catch ex As Exception
