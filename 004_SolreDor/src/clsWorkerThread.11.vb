@@ -405,10 +405,6 @@ Partial Public Class clsWorkerThread
             If strFileExtension = ".tif" Or strFileExtension = ".tiff" Or strFileExtension = ".jpg" Or strFileExtension = ".jpeg" Then
                 GDImaging.ReleaseGdPictureImage(m_CurrentImage)
 
-                ' Frees every GdPicture image held by the process, not only m_CurrentImage, before
-                ' the new image is loaded.
-                GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
-
                 m_CurrentImage = 0
                 WriteThreadLog("   mesGetPageCount: Created GDHandle " & m_CurrentImage.ToString, 2)
                 m_CurrentImage = GDImaging.CreateGdPictureImageFromFile(inFile)
