@@ -434,8 +434,8 @@ Partial Public Class clsWorkerThread
             inGDPicture.OcrPages("*", 1, "eng", ModCCP.App_Path & "ocr", "", ModCCP.IRSession.RenderDPI)
 
             Dim eTime As TimeSpan = Date.Now - sTime
-            ' Only the Minutes component is shown, so a 65 minute run reports 5 minutes.
-            NotifyStatus("   OCRing completed in " & eTime.Minutes.ToString & " minutes, " & eTime.Seconds.ToString & " secs")
+            ' Whole minutes include the hours, so a 65 minute run reports 65 minutes.
+            NotifyStatus("   OCRing completed in " & Math.Floor(eTime.TotalMinutes).ToString & " minutes, " & eTime.Seconds.ToString & " secs")
             Return True
         Catch ex As Exception
             strException = ex.Message
