@@ -157,15 +157,14 @@ Partial Public Class clsWorkerThread
             PageStat = mPDF.SaveToFile(outFile)
             bRes = gdd.ReleaseGdPictureImage(hImage)
             gdd.Dispose()
-            ' A non-zero save status is only reported. The function still returns True unless an
-            ' exception occurs.
+            ' A non-zero save status is reported, and the function then returns False.
             If PageStat <> GdPictureStatus.OK Then
                 NotifyError("gdSavetoPDF" & PageStat.ToString)
             End If
 
             mPDF.CloseDocument()
             mPDF.Dispose()
-            Return True
+            Return PageStat = GdPictureStatus.OK
         Catch ex As Exception
             Return False
         End Try
