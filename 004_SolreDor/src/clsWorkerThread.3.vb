@@ -549,7 +549,7 @@ Partial Public Class clsWorkerThread
             inDoc.LastSteps &= "Rejected,"
             Return True
         Catch ex As Exception
-            dbAddException(strGUID, "ReleaseRejected", RejectFile, ex.Message)
+            dbAddException(strGUID, "ReleaseRejected", "RejectFile", ex.Message)
             ' Exceptions are logged and the function returns False. Any copies already made stay
             ' in place.
             RejectFile = False
