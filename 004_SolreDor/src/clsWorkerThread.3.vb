@@ -572,12 +572,11 @@ Partial Public Class clsWorkerThread
         Try
             Using gpdc As New GdPictureDocumentConverter()
                 Dim status As GdPictureStatus = gpdc.LoadFromFile(inFile, DocumentFormat.DocumentFormatDOCX)
-                ' Only the load status is checked. A successful load returns True whatever
-                ' SaveAsPDF does, and Using disposes the converter on every return path.
+                ' True needs both the load and SaveAsPDF to report OK. Using disposes the
+                ' converter on every return path.
                 If (status = GdPictureStatus.OK) Then
                     'Save the document in PDF 
-                    gpdc.SaveAsPDF(outpdf)
-                    Return True
+                    Return gpdc.SaveAsPDF(outpdf) = GdPictureStatus.OK
                 End If
                 Return False
             End Using
