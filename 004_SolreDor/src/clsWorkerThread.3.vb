@@ -585,11 +585,13 @@ Partial Public Class clsWorkerThread
         End Try
     End Function
     Public Function ConvertImage2PDF(ByVal inImage As String, OutPDF As String, ByRef outPageCount As Integer) As Boolean
+        Dim gdD As GdPicture14.GdPictureImaging = New GdPictureImaging
+        Dim imageID As Integer
         Try
 
             Dim PageCount As Integer
-            Dim gdD As GdPicture14.GdPictureImaging = New GdPictureImaging
-            Dim imageID As Integer = gdD.CreateGdPictureImageFromFile(inImage)
+            Dim gdStat As GdPictureStatus
+            imageID = gdD.CreateGdPictureImageFromFile(inImage)
             PageCount = gdD.GetPageCount(imageID)
             ' The page count is returned before conversion, so the caller receives it even when
             ' conversion fails.
@@ -599,13 +601,13 @@ Partial Public Class clsWorkerThread
             ' Multi-page input goes through the multipage TIFF call. Single-page input is saved
             ' directly.
             If PageCount > 1 Then
-                gdD.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdD.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             Else
-                gdD.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdD.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             End If
 
             gdD.ReleaseGdPictureImage(imageID)
-            If gdD.GetStat() = GdPictureStatus.OK Then
+            If gdStat = GdPictureStatus.OK Then
                 Return True
             Else
                 Return False
@@ -614,7 +616,10 @@ Partial Public Class clsWorkerThread
 
         Catch ex As Exception
             NotifyError("ConvertImage2PDF" & ex.ToString)
+            If imageID <> 0 Then gdD.ReleaseGdPictureImage(imageID)
             Return False
+        Finally
+            gdD.Dispose()
         End Try
 
     End Function
