@@ -276,7 +276,7 @@ Partial Public Class clsWorkerThread
                 inTextMined = Path.GetFileName(outpath) & "|" & inTextMined
                 If inBarcodes <> "" Then inTextMined &= inBarcodes
 
-                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader Then
+                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader And m_sw.BaseStream.Length = 0 Then
                     m_sw.WriteLine(strHeader)
                 End If
 
