@@ -301,17 +301,25 @@ Partial Public Class clsWorkerThread
                 End If
                 Dim strXMLRecord As String
                 Dim j As Integer
-                Dim t As StreamWriter = File.CreateText(MYXML)
-                t.WriteLine("<?xml version=""1.0"" ?>")
-                t.WriteLine("<Index>")
+                Dim priorXML As String = ""
+                If DocTypePropsArray(_ThreadId).SaveCSVFrequency <> 0 AndAlso File.Exists(MYXML) Then
+                    priorXML = File.ReadAllText(MYXML).Replace("</Index>", "").TrimEnd()
+                End If
+                Using t As StreamWriter = File.CreateText(MYXML)
+                If priorXML = "" Then
+                    t.WriteLine("<?xml version=""1.0"" ?>")
+                    t.WriteLine("<Index>")
+                Else
+                    t.WriteLine(priorXML)
+                End If
                 Dim cnt As Integer = 0
-                For j = 1 To intFields - 1
+                For j = 0 To intFields - 1
                     strXMLRecord = "<index" & cnt + 1
 
 
                     If j < arrHeaders.Length AndAlso Not IsNothing(arrHeaders(j)) Then
                         If arrHeaders(j).ToLower() = "filepath" Then arrTextMined(j) = outpath
-                        strXMLRecord &= " name=""" & arrHeaders(j) & """>" & arrTextMined(j)
+                        strXMLRecord &= " name=""" & System.Security.SecurityElement.Escape(arrHeaders(j)) & """>" & System.Security.SecurityElement.Escape(arrTextMined(j))
                         strXMLRecord &= "</index" & (cnt + 1).ToString & ">"
                         t.WriteLine(strXMLRecord)
                         cnt += 1
@@ -320,11 +328,12 @@ Partial Public Class clsWorkerThread
 
                 t.WriteLine("</Index>")
                 t.Close()
+                End Using
             End If
 
 
         Catch ex As Exception
-
+            NotifyError("    Index data export failed: " & ex.Message)
         End Try
     End Sub
 
