@@ -712,7 +712,6 @@ BailOut:
                                         ErrorName = "No barcodes found on page " & newMatchcount.ToString & " when expected every " & matchcount.ToString & " pages."
                                     End If
 
-                                    ErrorName = "No barcode on page " & newMatchcount.ToString & " when expecting every " & matchcount.ToString & " pages."
                                     RejectFile(inDocument, localpath, rejectFilename, ErrorName)
                                     NotifyStatus("   " & ErrorName)
                                 End If
