@@ -178,6 +178,7 @@ Partial Public Class clsWorkerThread
                                 If blackCount <= 0 Then
                                     blackCount = 1
                                 End If
+                                If whiteCount <= 0 Then whiteCount = 1
 
                                 ' The blank ratio is (white - black) / white. For example, 950,000
                                 ' white and 50,000 black pixels give 0.947. A page with no black
@@ -390,6 +391,7 @@ BailOut:
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             BlankRatio = (whiteCount - blackCount) / whiteCount
 
                             threadPages(thisPage).BlankRatio = BlankRatio
