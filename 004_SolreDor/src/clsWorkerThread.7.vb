@@ -373,10 +373,10 @@ Partial Public Class clsWorkerThread
         End Try
     End Function
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
+        Dim imgOCR As GdPictureImaging = New GdPictureImaging
+        Dim ocrPagePDF As GdPicturePDF = New GdPicturePDF
         Try
-            Dim imgOCR As GdPictureImaging = New GdPictureImaging
             Dim OCRResult As Integer
-            Dim ocrPagePDF As GdPicturePDF = New GdPicturePDF
             Dim TotalPages As Integer = inPDF.GetPageCount
 
             WriteThreadLog("OCRPDF:", 3)
@@ -408,6 +408,10 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
+        Finally
+            ocrPagePDF.CloseDocument()
+            ocrPagePDF.Dispose()
+            imgOCR.Dispose()
         End Try
     End Function
 
