@@ -387,12 +387,12 @@ Partial Public Class clsWorkerThread
                 OCRResult = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
 
                 ' The page is rendered at the session DPI and saved as a CCITT4 bilevel TIFF for
-                ' the OCR engine. The same temp file names are reused for every page.
-                imgOCR.SaveAsTIFF(OCRResult, Temp_Path() & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
+                ' the OCR engine. Each thread's temp file names are reused for every page.
+                imgOCR.SaveAsTIFF(OCRResult, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 imgOCR.ReleaseGdPictureImage(OCRResult)
                 ' A page whose OCR fails keeps its original content.
-                If OCRNicom(Temp_Path() & "\ocrClip.tif", Temp_Path() & "\ocrpage.pdf") Then
-                    ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage.pdf", True)
+                If OCRNicom(Temp_Path() & "\ocrClip" & _ThreadId & ".tif", Temp_Path() & "\ocrpage" & _ThreadId & ".pdf") Then
+                    ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage" & _ThreadId & ".pdf", True)
                     ' The OCR'd page is appended, swapped into position c, and the last page (now
                     ' the old one) is deleted. For example, with 5 pages and c = 2, the clone
                     ' becomes page 6, swaps with page 2, and the old page 2 is removed from
