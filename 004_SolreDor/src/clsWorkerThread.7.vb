@@ -401,7 +401,6 @@ Partial Public Class clsWorkerThread
                     inPDF.SwapPages(c, inPDF.GetPageCount)
                     inPDF.DeletePage(inPDF.GetPageCount)
                     ocrPagePDF.CloseDocument()
-                    imgOCR.ReleaseGdPictureImage(OCRResult)
                 End If
             Next
             Return True
