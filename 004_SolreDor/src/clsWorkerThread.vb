@@ -303,13 +303,13 @@ Partial Public Class clsWorkerThread
 
     ''' <summary>
     ''' Builds items from Pending TwainDirect rows joined to Results, and returns the number added.
-    ''' It returns 0 when there is no table, no rows, or any exception.
+    ''' It returns 0 when there is no table or no rows; an exception logs and returns the count so far.
     ''' </summary>
     Public Shared Function CollectDITCFiles() As Integer
+        Dim FileCount As Integer = 0
         Try
             Dim curFile As clsWorkerThread.BatchItems
             curFile = Nothing
-            Dim FileCount As Integer = 0
 
             Dim DSET As New DataSet
             Dim row As DataRow
@@ -492,7 +492,8 @@ Partial Public Class clsWorkerThread
             Next
             Return FileCount
         Catch ex As Exception
-            Return 0
+            WriteThreadLog("CollectDITCFiles: " & ex.Message, 1)
+            Return FileCount
         End Try
     End Function
 
