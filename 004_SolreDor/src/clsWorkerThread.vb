@@ -553,7 +553,7 @@ Partial Public Class clsWorkerThread
                 End If
 
             Next
-            Return i
+            Return FileCount
         Catch ex As Exception
             Return 0
         End Try
