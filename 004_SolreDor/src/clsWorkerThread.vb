@@ -297,6 +297,7 @@ Partial Public Class clsWorkerThread
             End If
             Return FileCount
         Catch ex As Exception
+            WriteThreadLog("CollectFiles: " & Path.Combine(inpath, relpath) & " - " & ex.Message, 1)
             Return 0
         End Try
     End Function
