@@ -59,6 +59,7 @@ Partial Public Class clsWorkerThread
 
                     If (Not Directory.Exists(qrFolder)) Then
                         dbUpdateDocumentStatus(taskID, "Rejected", "The Destination directory does not exist.", 0)
+                        Return False
                     End If
                     folderStr = folderStr.Replace("%qrfolder", qrFolder)
                     If folderStr.ToLower.Contains("%barpath") Then
