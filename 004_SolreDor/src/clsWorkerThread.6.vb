@@ -97,9 +97,12 @@ Partial Public Class clsWorkerThread
 
             '//Check to see if the file is being accessed by another process.
             If ThreadFileInUse(infile) Then
+                Thread.Sleep(500)
                 If ThreadFileInUse(infile) Then
                     mvarExceptionCount += 1
                     ModDB.DBAddException(taskID, "FileInUse", "Open File", "File Is In use by another process")
+                    dbUpdateDocumentStatus(taskID, "Rejected", "File Is In use by another process", 0)
+                    Return False
                 Else
                     MoveFile(infile, outDestPath)
                 End If
