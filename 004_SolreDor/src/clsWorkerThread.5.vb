@@ -85,7 +85,7 @@ Partial Public Class clsWorkerThread
                 End If
 
                 BarcodeCount = 0
-                BarcodeCount = outpagestring.Split("|").Length
+                BarcodeCount = outBarcodeString.Split("|").Length
                 ' This check only runs when i is 1, which happens only when no separator page is
                 ' removed.
                 If i = 1 And BarcodeCount < DocTypePropsArray(_ThreadId).ExpectedBarcodeCount Then
