@@ -173,14 +173,14 @@ Partial Public Class clsWorkerThread
                 Return False
             End If
             'Open and Parse multi page file
-            sdoc.SetAuthor(CurrentUser.UserName)
-            sdoc.SetTitle(outPDFName)
-            sdoc.SetProducer("LanmeRix LLC")
             If PDFSettings.SaveToPDFA Then
                 sdoc.NewPDF(PdfConformance.PDF_A_1a)
             Else
                 sdoc.NewPDF()
             End If
+            sdoc.SetAuthor(CurrentUser.UserName)
+            sdoc.SetTitle(outPDFName)
+            sdoc.SetProducer("LanmeRix LLC")
 
             loadedfile.LoadFromFile(inThreadDoc.PDFFile, False)
             Dim page As Integer
