@@ -354,7 +354,7 @@ Partial Public Class clsWorkerThread
                     If IRSession.RejectToSource Then
                         ImageSourceURL = MiningProps(_ThreadId).SourceFolder & "\" & Path.GetFileNameWithoutExtension(tmpfilename) & Path.GetExtension(tmpfilename) & ".rejected"
                     End If
-                    ModDB.DBAddDocumentProcessed(ImageSourceURL, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, outOCR, inThreadDoc.GUIID, endpage - startpage, "", "PDFImage", "Split And Saved", "qc")
+                    ModDB.DBAddDocumentProcessed(ImageSourceURL, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, outOCR, inThreadDoc.GUIID, (endpage - startpage) + 1, "", "PDFImage", "Split And Saved", "qc")
 
                     If MiningProps(_ThreadId).TextMining Then
                         ModDB.dbUpdateDocumentOCRMining(outOCR, threadPages(startpage).RegexResults, threadPages(startpage).Confidence, MiningProps(_ThreadId).FileRenameString, "")
