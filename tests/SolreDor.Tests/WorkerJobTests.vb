@@ -175,6 +175,34 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub TextMinedDocumentWhoseSplitFailsGoesToQA()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
+        OCRSettings.OCRMode = "tesseract"
+        UseMariaDBAudit()
+        Dim name As String = "Split" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim mining As New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%field1", .FolderString = "", .WorkflowName = "", .TextMining = True, .SplitFiles = True}
+        ReDim mining.Fields(10)
+        mining.Fields(1).Name = "Word"
+        mining.Fields(1).zoneLocation = "OCR:80:395:230:80"
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        ' page 1 must carry two values, and carries one: the split refuses the document
+        bars.FindMultiple = True
+        bars.ExpectedBarcodeCount = 2
+        RunBatch(inFolder, mining, bars)
+        Try
+            Assert.Equal("QC", BatchJobTests.Statuses(name))
+        Finally
+            ' out of the QA queue again, so that later tests' windows do not open it
+            For Each r As DataRow In getDataSet("SELECT ProfileName, UniqueID FROM DocsProcessed", strPrivacyAuditConn, "mySQL").Tables(0).Rows
+                If r(0).ToString = name Then dbUpdateDocumentStatus(r(1).ToString, "Deleted", "", 0)
+            Next
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LicenceCheckRefusesAndLeavesTheSessionUnauthorized()
         ' a stored key goes to the licence server, which refuses it
         File.WriteAllLines(App_Path() & "licensefile.lic", {"ABCD-EFGH-IJKL-MNOP", ""})
