@@ -260,8 +260,8 @@ Partial Public Class clsWorkerThread
                 threadPages(pageCnt).LanmeRixOCR = ""
                 threadPages(pageCnt).OCRText = ""
                 gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint) 'Set the "MeasurementUnit" to point.
-                ' Both ratios are read while the unit is Point, before the zone loop switches
-                ' it. Example: a 612-point-wide page rendered 1700 pixels wide gives 0.36, so
+                ' Both ratios are read while the unit is Point, as the zone areas below are.
+                ' Example: a 612-point-wide page rendered 1700 pixels wide gives 0.36, so
                 ' a zone left of 500 pixels maps to 180 points.
                 scaleX = gdPicturePDF.GetPageWidth() / GDImaging.GetWidth(PDFImageID) 'Calculate the ratio between the image dpi and Point unit : ex 96dpi (X axe) -> 72Point = 1.3
                 scaleY = gdPicturePDF.GetPageHeight() / GDImaging.GetHeight(PDFImageID)
@@ -283,7 +283,7 @@ Partial Public Class clsWorkerThread
                         scaleTop = nZoneTop * scaleY 'Calculate the Top Point.
                         scaleWidth = zoneWidth(_ThreadId) * scaleX 'Calculate the Width Point.
                         scaleHeight = zoneHeight(_ThreadId) * scaleY 'Calculate the Height Point.
-                        gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitUndefined)
+                        gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint)
                         If gdPicturePDF.GetPageTextArea(scaleLeft, scaleTop, scaleWidth, scaleHeight).Length > 0 Then
                             strOCRConfidence = strOCRConfidence & "100|"
                         Else
