@@ -293,6 +293,7 @@ Partial Public Class clsWorkerThread
                 Next
                 NotifyStatus("   Page " & pageCnt.ToString & ":" & threadPages(pageCnt).RegexResults + ",(" + threadPages(pageCnt).Confidence + ")")
             Next
+            GDImaging.ReleaseGdPictureImage(PDFImageID)
             gdPicturePDF.CloseDocument()
             gdPicturePDF.Dispose()
             Return True
