@@ -190,6 +190,7 @@ Partial Public Class clsWorkerThread
 
     End Function
     Private Function ReadPDFTextMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As structTextMining, ByRef strOCRConfidence As String) As Boolean
+        Dim gdPicturePDF As New GdPicture14.GdPicturePDF()
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
 
@@ -220,7 +221,6 @@ Partial Public Class clsWorkerThread
             Dim nMatchcount As Integer
             Dim nPage As Integer
             Dim nFieldNum As Integer
-            Dim gdPicturePDF As New GdPicture14.GdPicturePDF()
             Dim whitelist As String
             whitelist = ""
             If _OCRisNumeric = True Then
@@ -300,6 +300,8 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             Dim exStackTrace As New System.Diagnostics.StackTrace(ex, True)
             NotifyError("   ReadPDFTextMiningZones:" + exStackTrace.GetFrame(0).GetFileLineNumber().ToString + ex.Message)
+            gdPicturePDF.CloseDocument()
+            gdPicturePDF.Dispose()
             Return False
         End Try
     End Function
