@@ -119,6 +119,7 @@ Partial Public Class clsWorkerThread
     ''' Boolean.
     ''' </summary>
     Private Function StoreOCRZoneFiles(ByVal inFile As String, ByVal pagecount As Integer, ByRef inFields() As structTextMining) As String
+        Dim srcLoaded, zoneLoaded As Boolean
         Try
             Dim zoneTop As Single
             Dim zoneLeft As Single
@@ -150,6 +151,7 @@ Partial Public Class clsWorkerThread
             zoneLeftAnchor = ModuleStartUp.MiningPropsArray(_ThreadId).AnchorLeft
             zoneTopAnchor = ModuleStartUp.MiningPropsArray(_ThreadId).AnchorTop
             ThreadImage(_ThreadId) = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(inFile)
+            srcLoaded = True
             For fieldinstance = 1 To 5
                 zonestring = inFields(fieldinstance).zoneLocation
                 If zonestring.Length() > 0 Then
@@ -166,6 +168,7 @@ Partial Public Class clsWorkerThread
                         NotifyError("   Warning, OCR zone location is out of the pages boundary: Page" & intPage.ToString + ":" + System.IO.Path.GetFileName(inFile))
                     End If
                     ImageID(_ThreadId) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ThreadImage(_ThreadId), zoneLeft, zoneTop, zoneWidth, zoneHeight)
+                    zoneLoaded = True
 
                     ' Example: thread 2, page 1, field 3 gives Thread2\Page1Zone3.tif under
                     ' the temp path. The Thread folder must already exist, and a later run
@@ -176,15 +179,19 @@ Partial Public Class clsWorkerThread
                     ' page is released once after the loop.
                     _gdPictureImaging(_ThreadId).TiffCloseMultiPageFile(ImageID(_ThreadId))
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+                    zoneLoaded = False
                 End If
             Next
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
+            srcLoaded = False
 
             Return True
         Catch ex As Exception
             Dim errMessage As New System.Diagnostics.StackTrace(ex, True)
             ' The frame's line number is 0 when no symbol file is present.
             NotifyError("   StoreOCRZoneFiles:" + errMessage.GetFrame(0).GetFileLineNumber().ToString() + ex.Message)
+            If zoneLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+            If srcLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
             Return False
         End Try
 
