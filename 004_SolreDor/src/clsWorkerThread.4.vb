@@ -273,6 +273,8 @@ BailOut:
         Catch ex As Exception
             NotifyError("ConvertPDF2TIF" & ex.ToString)
             strException = ex.ToString
+        Finally
+            If gdPicture IsNot Nothing Then gdPicture.Dispose()
         End Try
         Return 0
     End Function
@@ -458,6 +460,8 @@ BailOut:
         Catch ex As Exception
             NotifyError("EnhanceTIF" & ex.ToString)
             strException = ex.ToString
+        Finally
+            If gdPicture IsNot Nothing Then gdPicture.Dispose()
         End Try
         Return 0
     End Function
