@@ -229,7 +229,7 @@ Partial Public Class clsWorkerThread
             Dim pagecount As Integer
             Dim sourcefile As String = inDocItem.sourcefile
             If sourcefile <> "" Then
-                Dim _gdPicture As GdPictureImaging = New GdPictureImaging()
+                Using _gdPicture As GdPictureImaging = New GdPictureImaging()
                 Dim pdfpath As String = Temp_Path() & inDocItem.GUIID.ToString & ".tif"
                 Dim SourceImageId As Integer
                 Dim ImageId As Integer
@@ -344,6 +344,7 @@ Partial Public Class clsWorkerThread
                     NotifyStatus("   Can't open TIF file: " & sourcefile & vbCrLf & " " & _gdPicture.GetStat.ToString)
                     Return 0
                 End If
+                End Using
             Else
                 NotifyStatus("   No File available to Enhance.")
             End If
