@@ -176,7 +176,7 @@ Module ModuleComm
             End If
 
             Dim objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
-            strText = Format(Now, "hh:mm:ss") & ": " & strText
+            strText = Format(Now, "HH:mm:ss") & ": " & strText
             objWriter.WriteLine(strText)
             objWriter.Close()
 
