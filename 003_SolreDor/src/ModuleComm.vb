@@ -195,7 +195,7 @@ Module ModuleComm
                 End If
                 Dim LogPath As String = LogDir & "\" & LogFile
                 Dim writer As TextWriter = New StreamWriter(LogPath, True)
-                strText = Format(Now, "hh:mm:ss") & ": " & strText
+                strText = Format(Now, "HH:mm:ss") & ": " & strText
                 writer.WriteLine(strText)
                 writer.Close()
             End If
