@@ -381,6 +381,7 @@ Module ModuleComm
             End Using
 
         Catch ex As Exception
+            WriteLog("SavetoRestURL: Upload failed: " & ex.Message)
             Return False
         End Try
 
