@@ -415,6 +415,7 @@ Module ModuleComm
 
             Return True
         Catch ex As Exception
+            WriteLog("SavetoRestURL: Upload failed: " & ex.Message)
             Return False
         End Try
 
