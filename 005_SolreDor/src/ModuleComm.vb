@@ -405,9 +405,10 @@ Module ModuleComm
 
     Public Sub AppendFile(ByVal InName As String, ByVal OutName As String)
         Try
-            Dim pdf As New GdPicture14.GdPicturePDF
-            WriteLog("AppendFile", 3)
-            pdf.Merge2Documents(OutName, InName, OutName)
+            Using pdf As New GdPicture14.GdPicturePDF
+                WriteLog("AppendFile", 3)
+                pdf.Merge2Documents(OutName, InName, OutName)
+            End Using
         Catch ex As Exception
             If Not System.IO.File.Exists(OutName) Then
                 System.IO.File.Move(InName, InName + ".rejected")
