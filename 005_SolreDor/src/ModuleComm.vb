@@ -407,7 +407,10 @@ Module ModuleComm
         Try
             Using pdf As New GdPicture14.GdPicturePDF
                 WriteLog("AppendFile", 3)
-                pdf.Merge2Documents(OutName, InName, OutName)
+                Dim status As GdPicture14.GdPictureStatus = pdf.Merge2Documents(OutName, InName, OutName)
+                If status <> GdPicture14.GdPictureStatus.OK Then
+                    WriteLog("AppendFile: Merge failed with status " & status.ToString())
+                End If
             End Using
         Catch ex As Exception
             If Not System.IO.File.Exists(OutName) Then
