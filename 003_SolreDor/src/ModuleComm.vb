@@ -443,6 +443,7 @@ Module ModuleComm
             WriteLog("AppendFile", 3)
 
             Dim status As GdPictureStatus = _gdPicturePDF.Merge2Documents(OutName, InName, OutName)
+            _gdPicturePDF.Dispose()
             If status <> GdPictureStatus.OK Then
                 'failure is signed by return code, not exception
             End If
