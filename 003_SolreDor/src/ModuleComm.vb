@@ -446,6 +446,7 @@ Module ModuleComm
             _gdPicturePDF.Dispose()
             If status <> GdPictureStatus.OK Then
                 'failure is signed by return code, not exception
+                WriteLog("AppendFile: Merge failed with status " & status.ToString())
             End If
         Catch ex As Exception
             If Not File.Exists(OutName) Then
