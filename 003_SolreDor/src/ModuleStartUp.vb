@@ -1360,7 +1360,6 @@ Module ModuleStartUp
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "Expect2Pages")
             If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.TwoPagesExpected = CBool(strvalue)
-            inbarProps.TwoPagesExpected = False
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "MinLength")
             If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.MinLength = CInt(strvalue)
