@@ -842,7 +842,6 @@ Module ModuleStartUp
             If Not IsNothing(settingval) And settingval.Length > 0 Then
                 retbarcodeprops.TwoPagesExpected = CBool(settingval)
             End If
-            retbarcodeprops.TwoPagesExpected = False
 
             settingval = GetINISetting(fProfile, "Barcodes", "MinLength")
             If Not IsNothing(settingval) And settingval.Length > 0 Then
