@@ -797,11 +797,11 @@ Module ModuleStartUp
             Case Else
                 intempProps.SplitFiles = False
         End Select
-        DocTypeProps.SplitEveryN = False
-        DocTypeProps.SplitCount = 1
+        inBarProps.SplitEveryN = False
+        inBarProps.SplitCount = 1
         If tempSplit = 2 Then
-            DocTypeProps.SplitEveryN = True
-            DocTypeProps.SplitCount = GetINISetting(iniFile, inProfile, "PagesPerDoc")
+            inBarProps.SplitEveryN = True
+            inBarProps.SplitCount = GetINISetting(iniFile, inProfile, "PagesPerDoc")
         End If
         IRSession.DateFormat = GetINISetting(iniFile, inProfile, "DateFormat")
         IRSession.SleepWait = GetINISetting(iniFile, inProfile, "SleepWait")
@@ -812,8 +812,8 @@ Module ModuleStartUp
         inBarProps.AuditInfractions = GetINISetting(iniFile, inProfile, "AuditInfractions")
         inBarProps.AuditDetails = GetINISetting(iniFile, inProfile, "AuditDetails")
         inBarProps.AuditReleasetoQC = GetINISetting(iniFile, inProfile, "AuditReleasetoQC")
-        DocTypeProps.AppendToExisting = GetINISetting(iniFile, inProfile, "AppendToExisting")
-        DocTypeProps.SequenceFileName = GetINISetting(iniFile, inProfile, "SequenceFileName")
+        inBarProps.AppendToExisting = GetINISetting(iniFile, inProfile, "AppendToExisting")
+        inBarProps.SequenceFileName = GetINISetting(iniFile, inProfile, "SequenceFileName")
         IRSession.ProcessSubFolders = GetINISetting(iniFile, inProfile, "ProcessSubFolders")
         IREmail.SMTPServer = GetINISetting(iniFile, "General", "SMTPMailServer")
         IREmail.From = GetINISetting(iniFile, "General", "MailFrom")
@@ -848,9 +848,9 @@ Module ModuleStartUp
         PDFSettings.SavetoPDFHeader = GetINISetting(iniFile, inProfile, "SavetoPDFHeader")
         ' Appending and sequence naming are mutually exclusive, and when both are set appending
         ' wins.
-        If (DocTypeProps.AppendToExisting And DocTypeProps.SequenceFileName) Then
-            DocTypeProps.AppendToExisting = True
-            DocTypeProps.SequenceFileName = False
+        If (inBarProps.AppendToExisting And inBarProps.SequenceFileName) Then
+            inBarProps.AppendToExisting = True
+            inBarProps.SequenceFileName = False
         End If
 
         inOcrProps.OCRMode = GetINISetting(iniFile, inProfile, "OCRMode")
@@ -932,14 +932,14 @@ Module ModuleStartUp
         inBarProps.SplitOnCOntainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
         inBarProps.RegexPattern = GetINISetting(iniFile, inProfile, "Barcoderegex")
         If LCase(GetINISetting(iniFile, inProfile, "SplitOnCommon")) = "true" Then
-            DocTypeProps.SplitOnCommon = True
+            inBarProps.SplitOnCommon = True
         Else
-            DocTypeProps.SplitOnCommon = False
+            inBarProps.SplitOnCommon = False
         End If
         If LCase(GetINISetting(iniFile, inProfile, "BookmarkSplits")) = "true" Then
-            DocTypeProps.BookmarkSplits = True
+            inBarProps.BookmarkSplits = True
         Else
-            DocTypeProps.BookmarkSplits = False
+            inBarProps.BookmarkSplits = False
         End If
         tempStr = GetINISetting(iniFile, inProfile, "LoggingLevel")
         If IsNumeric(tempStr) Then
