@@ -1452,12 +1452,12 @@ Module ModuleStartUp
         Else
             newprop.SplitFiles = False
         End If
-        DocTypeProps.SplitEveryN = False
-        DocTypeProps.SplitCount = 1
+        myBarcodeProps.SplitEveryN = False
+        myBarcodeProps.SplitCount = 1
         If intint = 2 Then
-            DocTypeProps.SplitEveryN = True
+            myBarcodeProps.SplitEveryN = True
             settingval = GetINISetting(iniFile, inProfile, "PagesPerDoc")
-            DocTypeProps.SplitCount = CInt(settingval)
+            myBarcodeProps.SplitCount = CInt(settingval)
         End If
         IRSession.DateFormat = GetINISetting(iniFile, inProfile, "DateFormat")
         IRSession.SleepWait = CInt(GetINISetting(iniFile, inProfile, "SleepWait"))
@@ -1469,8 +1469,8 @@ Module ModuleStartUp
         myBarcodeProps.AuditInfractions = CBool(GetINISetting(iniFile, inProfile, "AuditInfractions"))
         myBarcodeProps.AuditDetails = CBool(GetINISetting(iniFile, inProfile, "AuditDetails"))
         myBarcodeProps.AuditReleasetoQC = CBool(GetINISetting(iniFile, inProfile, "AuditReleasetoQC"))
-        DocTypeProps.AppendToExisting = CBool(GetINISetting(iniFile, inProfile, "AppendToExisting"))
-        DocTypeProps.SequenceFileName = CBool(GetINISetting(iniFile, inProfile, "SequenceFileName"))
+        myBarcodeProps.AppendToExisting = CBool(GetINISetting(iniFile, inProfile, "AppendToExisting"))
+        myBarcodeProps.SequenceFileName = CBool(GetINISetting(iniFile, inProfile, "SequenceFileName"))
 
         IRSession.ProcessSubFolders = CBool(GetINISetting(iniFile, inProfile, "ProcessSubFolders"))
         IREmail.SMTPServer = GetINISetting(iniFile, "General", "SMTPMailServer")
@@ -1507,9 +1507,9 @@ Module ModuleStartUp
         PDFSettings.SaveToPDFA = CBool(GetINISetting(iniFile, inProfile, "SavetoPDFA"))
         PDFSettings.SavetoPDFHeader = CBool(GetINISetting(iniFile, inProfile, "SavetoPDFHeader"))
 
-        If DocTypeProps.AppendToExisting = True And DocTypeProps.SequenceFileName = True Then
-            DocTypeProps.AppendToExisting = True
-            DocTypeProps.SequenceFileName = False
+        If myBarcodeProps.AppendToExisting = True And myBarcodeProps.SequenceFileName = True Then
+            myBarcodeProps.AppendToExisting = True
+            myBarcodeProps.SequenceFileName = False
         End If
 
         orcprops.OCRMode = GetINISetting(iniFile, inProfile, "OCRMode")
@@ -1585,15 +1585,15 @@ Module ModuleStartUp
         myBarcodeProps.RegexPattern = (GetINISetting(iniFile, inProfile, "Barcoderegex"))
         settingval = GetINISetting(iniFile, inProfile, "SplitOnCommon")
         If LCase(settingval) = "true" Then
-            DocTypeProps.SplitOnCommon = True
+            myBarcodeProps.SplitOnCommon = True
         Else
-            DocTypeProps.SplitOnCommon = False
+            myBarcodeProps.SplitOnCommon = False
         End If
         settingval = GetINISetting(iniFile, inProfile, "BookmarkSplits")
         If LCase(settingval) = "true" Then
-            DocTypeProps.BookmarkSplits = True
+            myBarcodeProps.BookmarkSplits = True
         Else
-            DocTypeProps.BookmarkSplits = False
+            myBarcodeProps.BookmarkSplits = False
         End If
         Dim loggingLevel As String
         loggingLevel = GetINISetting(iniFile, inProfile, "LoggingLevel")
