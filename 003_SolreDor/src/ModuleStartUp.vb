@@ -713,7 +713,7 @@ Module ModuleStartUp
 
     ''' <summary>
     ''' Reads one profile section of an INI file into module and session state. Results reach other
-    ''' code only through MiningProps, DocTypeProps, IRSession, IREmail and PDFSettings. The local ProfileDataSet
+    ''' code only through MiningProps, DocTypeProps, OCRSettings, IRSession, IREmail and PDFSettings. The local ProfileDataSet
     ''' hides the module-level field of the same name.
     ''' </summary>
     Public Sub OALoadSettings(ByVal inProfile As String, _
@@ -727,7 +727,7 @@ Module ModuleStartUp
         Dim inOcrProps As OCRStructure
         Dim tempSplit As Integer
         intempProps = New MiningDef
-        inOcrProps = New OCRStructure
+        inOcrProps = OCRSettings
 
         ' From here on, any failing statement is skipped. A blank or unconvertible INI value, such
         ' as "" for a Boolean or Integer field, leaves that field at its prior value instead of
@@ -954,6 +954,7 @@ Module ModuleStartUp
         MiningProps = intempProps
 
         DocTypeProps = inBarProps
+        OCRSettings = inOcrProps
 
 
 
