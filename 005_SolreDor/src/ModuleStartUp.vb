@@ -1388,7 +1388,7 @@ Module ModuleStartUp
         Dim orcprops As OCRStructure
         Dim intint As Integer
         newprop = New MiningDef
-        orcprops = New OCRStructure
+        orcprops = OCRSettings
         On Error Resume Next
         If iniFile.Length = 0 Then
             iniFile = Application.StartupPath & "\DocuBatch.ini"
@@ -1608,6 +1608,7 @@ Module ModuleStartUp
 
         MiningProps = newprop
         DocTypeProps = myBarcodeProps
+        OCRSettings = orcprops
         WriteLog(vbCrLf & "   LoadSettings Completed " & inProfile, 1)
         Exit Sub
         Err.Clear()
