@@ -80,6 +80,7 @@ Partial Public Class clsWorkerThread
                     SetGDROIFull()
                     If inFields(x).zoneLocation.Length > 3 Then
                         'Scan once with the default tesseract setting.  Then, scan again if a rotation was detected
+                        If GD2 <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)
                         GD2 = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), x1, y1, x2, y2)
                         _gdPictureImaging(_ThreadId).GetStat()
                         If ModCCP.IRSession.loggingLevel >= 3 Then
@@ -176,6 +177,7 @@ Partial Public Class clsWorkerThread
                 threadPages(selPage).TesseractConfidence = threadPages(selPage).Confidence
 
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)         'B2.2 Release the GDCloned Image Stream
+                GD2 = 0
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD1)         'B2.2 Release the GDCloned Image Stream
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD3)         'B2.2 Release the GDCloned Image Stream
             Next
