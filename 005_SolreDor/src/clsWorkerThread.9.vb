@@ -116,7 +116,7 @@ Partial Public Class clsWorkerThread
                                 Case 270
                                     _gdPictureImaging(_ThreadId).Rotate(GD2, RotateFlipType.Rotate90FlipNone)
                             End Select
-                            tessOCR = StartOCR(GD2, zonePage, attempt2Level, attempt2Angle, inFields(1).ocrChars)
+                            tessOCR = StartOCR(GD2, zonePage, attempt2Level, attempt2Angle, inFields(x).ocrChars)
                             ' The rotated re-read wins only with a strictly higher level. On a tie
                             ' the first text stays.
                             If attempt2Level > attempt1Level Then
