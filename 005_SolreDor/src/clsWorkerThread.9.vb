@@ -13,6 +13,7 @@ Partial Public Class clsWorkerThread
     ''' OCR levels. inFields needs at least 10 elements.
     ''' </summary>
     Private Function ReadOCRTessThreadMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As ModuleStartUp.structTextMining) As Boolean
+        Dim GD2 As Integer
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
             Dim ocrResults(10) As String
@@ -28,7 +29,6 @@ Partial Public Class clsWorkerThread
             Dim stringParse() As String
             Dim zoneItems As Integer
             Dim GD1 As Integer
-            Dim GD2 As Integer
             Dim GD3 As Integer
             Dim attempt1Level As Integer
             Dim attempt2Level As Integer
@@ -184,6 +184,8 @@ Partial Public Class clsWorkerThread
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))         'B2.2 Release the Image Stream
             Return True
         Catch ex As Exception
+            If GD2 <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             Return False
         End Try
     End Function
