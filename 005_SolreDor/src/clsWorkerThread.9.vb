@@ -312,6 +312,7 @@ Partial Public Class clsWorkerThread
                 threadPages(1).TesseractConfidence &= intOCRLevel(selFields) & "|"
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2(selFields))         'B2.2 Release the GDCloned Image Stream
             Next
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             selPage = 1
             ' The status line is sent only when zone 1 produced a value, since page 1's
             ' RegexResults holds zone 1's result.
@@ -321,6 +322,7 @@ Partial Public Class clsWorkerThread
 
             Return True
         Catch ex As Exception
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             Return False
         End Try
     End Function
