@@ -244,13 +244,13 @@ Partial Public Class clsWorkerThread
                     _gdPictureImaging(_ThreadId).SelectPage(ImageID(_ThreadId), selPage)
                     Dim temp1 As Integer = _gdPictureImaging(_ThreadId).GetWidth(ImageID(_ThreadId))
                     Dim temp2 As Integer = _gdPictureImaging(_ThreadId).GetHeight(ImageID(_ThreadId))
-                    ' Binarization and dilation change the page image in place, so a later zone on
-                    ' the same page is converted again. Sensitivity is scaled to a fraction, e.g.
-                    ' 35 becomes 0.35.
+                    ' Binarization changes the page image in place, so a later zone on the same
+                    ' page is converted again; dilation runs on the clip only. Sensitivity is
+                    ' scaled to a fraction, e.g. 35 becomes 0.35.
                     If OCRSettings.OCRAdaptiveThreshold = True Then _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(ImageID(_ThreadId), DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100, DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
-                    If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(ImageID(_ThreadId))
                     GD2(selFields) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), x1, y1, x2, y2)
                     _gdPictureImaging(_ThreadId).GetStat()
+                    If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(GD2(selFields))
                     ' Each zone clip replaces the Windows clipboard contents.
                     _gdPictureImaging(_ThreadId).CopyToClipboard(GD2(selFields))
                     ' All three zones use the first field's ocrChars and regex rule.
