@@ -253,11 +253,11 @@ Partial Public Class clsWorkerThread
                     If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(GD2(selFields))
                     ' Each zone clip replaces the Windows clipboard contents.
                     _gdPictureImaging(_ThreadId).CopyToClipboard(GD2(selFields))
-                    ' All three zones use the first field's ocrChars and regex rule.
-                    ocrResults(selFields) = StartOCR(GD2(selFields), 1, attempt1Level, attempt1Angle, inFields(1).ocrChars)
+                    ' All three zones use the first field's regex rule.
+                    ocrResults(selFields) = StartOCR(GD2(selFields), 1, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     If ocrResults(selFields) = "" Then      'Attempt a second time using a different set of scan attempts.
                         ' The retry passes the zone number as the second argument instead of 1.
-                        ocrResults(selFields) = StartOCR(GD2(selFields), selFields, attempt1Level, attempt1Angle, inFields(1).ocrChars)
+                        ocrResults(selFields) = StartOCR(GD2(selFields), selFields, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     End If
                     ocrResults(selFields) = CleanupResults(ocrResults(selFields), DocTypePropsArray(ThreadId).SplitIfContains,
                     DocTypePropsArray(ThreadId).SplitOnCOntainingString) 'Remove Extraneous blank lines
@@ -271,7 +271,7 @@ Partial Public Class clsWorkerThread
                             Case 270
                                 _gdPictureImaging(_ThreadId).Rotate(GD2(selFields), RotateFlipType.Rotate90FlipNone)
                         End Select
-                        tessOCR = StartOCR(GD2(selFields), selFields, attempt2Level, attempt2Angle, inFields(1).ocrChars)
+                        tessOCR = StartOCR(GD2(selFields), selFields, attempt2Level, attempt2Angle, inFields(selFields).ocrChars)
                         If attempt2Level > attempt1Level Then
                             ocrResults(selFields) = tessOCR
                         End If
