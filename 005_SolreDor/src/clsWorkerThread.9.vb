@@ -253,7 +253,6 @@ Partial Public Class clsWorkerThread
                     If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(GD2(selFields))
                     ' Each zone clip replaces the Windows clipboard contents.
                     _gdPictureImaging(_ThreadId).CopyToClipboard(GD2(selFields))
-                    ' All three zones use the first field's regex rule.
                     ocrResults(selFields) = StartOCR(GD2(selFields), 1, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     If ocrResults(selFields) = "" Then      'Attempt a second time using a different set of scan attempts.
                         ' The retry passes the zone number as the second argument instead of 1.
@@ -279,14 +278,14 @@ Partial Public Class clsWorkerThread
                     intOCRLevel(selFields) = attempt1Level
                 End If
                 If stringList(selFields).Length > 3 Then
-                    If inFields(1).RegexRule <> "" Then
+                    If inFields(selFields).RegexRule <> "" Then
                         threadPages(selFields).OCRText = ocrResults(selFields)
-                        ocrResults(selFields) = GetRegexExpression(inFields(1).RegexRule, ocrResults(selFields))
+                        ocrResults(selFields) = GetRegexExpression(inFields(selFields).RegexRule, ocrResults(selFields))
                     End If
                     ' A failed regex is marked by level -1 and the Confidence text "Failed Regex-"
                     ' plus the raw OCR text. An empty read without a regex failure gives "No
                     ' Data". These go into threadPages by zone number, not page number.
-                    If inFields(1).RegexRule <> "" And ocrResults(selFields).Length = 0 Then
+                    If inFields(selFields).RegexRule <> "" And ocrResults(selFields).Length = 0 Then
                         intOCRLevel(selFields) = -1
                         threadPages(selFields).Confidence = "Failed Regex-" & threadPages(selFields).OCRText
                     Else
