@@ -138,7 +138,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            WriteLog("PDFImageAddRedactRegion2: " & ex.Message, 1)
         End Try
 
 
