@@ -8,11 +8,19 @@ Partial Public Class clsWorkerThread
 
     Public Sub InitializeNicomSoft()
         Try
+            If NsOCR IsNot Nothing Then
+                If SvrObj <> 0 Then NsOCR.Svr_Destroy(SvrObj)
+                SvrObj = 0
+                If ImgObj <> 0 Then NsOCR.Img_Destroy(ImgObj)
+                If OcrObj <> 0 Then NsOCR.Ocr_Destroy(OcrObj)
+                If CfgObj <> 0 Then NsOCR.Cfg_Destroy(CfgObj)
+                NsOCR.Engine_Uninitialize()
+            End If
             CfgObj = 0
             ImgObj = 0
 
             ' CfgObj is zeroed just above, so this block runs on every call and creates a new
-            ' NSOCR object and config each time.
+            ' NSOCR object and config each time; the previous ones are destroyed above.
             If CfgObj = 0 Then  ' If config hasn't been created
 
                 NsOCR = New NSOCRLib.NSOCR  ' Create nsOCR object 
