@@ -73,6 +73,21 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub ProfileExpectingTwoPagesIsReadBackWithIt()
+        Directory.CreateDirectory(App_Path() & "settings")
+        Dim profile As String = "Ini" & Guid.NewGuid.ToString("N")
+        SaveINISetting(App_Path() & "settings\" & profile & ".ini", "Barcodes", "Expect2Pages", "True")
+        Assert.True(LoadProcessingSettings(profile).TwoPagesExpected)
+    End Sub
+
+    <Fact>
+    Public Sub WorkerNamesAPageWithTwelveBarcodesAfterItsFirstBarcode()
+        Dim worker As New clsWorkerThread(1)
+        Assert.Equal("B01", worker.GetThreadOutputString("%bar1", "B01|B02|B03|B04|B05|B06|B07|B08|B09|B10|B11|B12", "", "|"))
+        Assert.Equal("12", worker.GetThreadOutputString("%NumBarcodes", "B01|B02|B03|B04|B05|B06|B07|B08|B09|B10|B11|B12", "", "|"))
+    End Sub
+
+    <Fact>
     Public Sub WorkerReleasesABarcodedPageUnderItsBarcodeAndCountsItCompleted()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
