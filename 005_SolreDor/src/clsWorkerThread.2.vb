@@ -159,17 +159,19 @@ Partial Public Class clsWorkerThread
                                 myBatchItem.PageCount = pages
                             End If
 
-                            NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
-                            myBatchItem.LastSteps &= "PDF2TIF,"
-                            pages = ConvertPDF2TIF(pdfImage, myBatchItem, False, pgProg, pglabel, TypeDesc, strErr)
-                            myBatchItem.PageCount = pages
+                            If continue2 Then
+                                NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
+                                myBatchItem.LastSteps &= "PDF2TIF,"
+                                pages = ConvertPDF2TIF(pdfImage, myBatchItem, False, pgProg, pglabel, TypeDesc, strErr)
+                                myBatchItem.PageCount = pages
 
-                            If pages = 0 Then
-                                DBAddException(myBatchItem.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & strErr)
-                                RejectFile(myBatchItem, infile, outPath, "Docx File could not convert to PDF")
+                                If pages = 0 Then
+                                    DBAddException(myBatchItem.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & strErr)
+                                    RejectFile(myBatchItem, infile, outPath, "Docx File could not convert to PDF")
 
-                                NotifyError(myBatchItem.GUIID.ToString & " PDF2TIF - no pages produced")
-                                continue2 = False
+                                    NotifyError(myBatchItem.GUIID.ToString & " PDF2TIF - no pages produced")
+                                    continue2 = False
+                                End If
                             End If
                             ' The document type and page count are recorded even when the item
                             ' was rejected above.
