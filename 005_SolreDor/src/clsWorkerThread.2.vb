@@ -515,7 +515,7 @@ Partial Public Class clsWorkerThread
                                     Else
                                         'Release  file
                                         SplitExtractCount += 1
-                                        Dim OutFile As String = Temp_Path() & System.IO.Path.GetFileNameWithoutExtension(myBatchItem.ImageFile) & ".pdf"
+                                        Dim OutFile As String = System.IO.Path.Combine(Temp_Path(), myBatchItem.GUIID & ".pdf")
                                         System.Threading.Thread.Sleep(500)
                                         ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
                                         System.Threading.Thread.Sleep(500)
