@@ -517,9 +517,14 @@ Partial Public Class clsWorkerThread
                                         SplitExtractCount += 1
                                         Dim OutFile As String = System.IO.Path.Combine(Temp_Path(), myBatchItem.GUIID & ".pdf")
                                         System.Threading.Thread.Sleep(500)
-                                        ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
+                                        Dim released As Boolean = ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
                                         System.Threading.Thread.Sleep(500)
-                                        ReleaseFile(myBatchItem, OutFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released Then released = ReleaseFile(myBatchItem, OutFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released = False Then
+                                            NotifyStatus("   File Rejected: could not release " & Path.GetFileName(OutFile))
+                                            QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, "Text mined file could not be released", SplitExtractCount)
+                                            Continue While
+                                        End If
                                         myBatchItem.Success = True
                                     End If
                                 Else
