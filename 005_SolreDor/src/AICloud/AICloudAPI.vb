@@ -125,7 +125,7 @@ Namespace AICloud
         Public Shared Function GetDataPool(token As String) As String
             Try
                 Dim glyntBaseUrl As String = Configuration.ConfigurationSettings.AppSettings("GlyntAPIUrl")
-                glyntBaseUrl = glyntBaseUrl & "/data-pools"
+                glyntBaseUrl = glyntBaseUrl & "data-pools"
 
                 Dim Client As RestClient = New RestClient(glyntBaseUrl)
                 Dim request As RestRequest
@@ -192,7 +192,7 @@ Namespace AICloud
 
                 ' Ticks make the label differ on every call, for example "DK 637000000000000000".
                 Dim random As String = "DK " & DateTime.Now.Ticks.ToString
-                request.AddParameter("undefined", "{" & vbLf & "	""label"": """ & random & """," & vbLf & "	""content_type"": """ & ContentType & """," & vbLf & "	""tags"":[""dk""]," & vbLf & "	""content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
+                request.AddParameter("application/json", "{" & vbLf & "	""label"": """ & random & """," & vbLf & "	""content_type"": """ & ContentType & """," & vbLf & "	""tags"":[""dk""]," & vbLf & "	""content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
 
                 Dim serviceRes As Object = JsonConvert.DeserializeObject(Client.Execute(request).Content _
                             .Replace("""[]""", """""") _
@@ -518,7 +518,7 @@ Namespace AICloud
             Catch ex As Exception
 
             End Try
-            Return False
+            Return ""
         End Function
 
 #End Region
