@@ -205,7 +205,7 @@ L0:
 L0:
         objNewMember = Nothing
         If Err.Number = 457 Then
-            WriteLog("FileItems.Add", "Warning, the file " & filename & " has already been added")
+            WriteLog("FileItems.Add: Warning, the file " & filename & " has already been added")
         End If
         Err.Clear()
     End Function
