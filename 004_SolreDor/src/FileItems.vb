@@ -107,7 +107,7 @@ Class FileItems
         Get
             '----Make this safe so that it doesn't crash
             On Error GoTo Whoops
-            If IndexKey = "" Then
+            If CStr(IndexKey) = "" Then
                 Item = Nothing
                 Exit Property
             End If
