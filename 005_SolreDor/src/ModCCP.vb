@@ -448,6 +448,7 @@ Module ModCCP
                     End If
 
                 Next ' page
+                myDocs(thisSplit + 1).splitName = outFileName
                 PDFSettings.PDFEncrypt = PDFSettings.PDFEncrypt
                 ' Linearize alone also takes this branch, so a linearize-only output is saved
                 ' through the encrypting overload with the chosen encryption type.
@@ -542,6 +543,9 @@ Module ModCCP
         Catch ex As Exception
             WriteLog("gdSavetPDF: " & Err.Description, 1)
             Return 0
+        Finally
+            If gdTempPDF IsNot Nothing Then gdTempPDF.Dispose()
+            If gdOUTPUTPDFDOC IsNot Nothing Then gdOUTPUTPDFDOC.Dispose()
         End Try
 
     End Function
@@ -583,7 +587,7 @@ Module ModCCP
                     ' Thumbnail items are 0-based while PDF pages are 1-based, hence i - 1. Field
                     ' 4 of the item tag is the page type.
                     pageString = GetDataKey2(gdthumbs.GetItemTag(i - 1), 4)
-                    If (pageString.Contains("redacted")) And SavetoRedacted = True Then
+                    If (pageString.Contains("redacted")) Then
                         ImgBuffer = inGDPDF.RenderPageToGdPictureImage(CSng(IRSession.RenderDPI), True, 0)
                         gdOUTPUTPDFDOC.AddImageFromGdPictureImage(ImgBuffer, Nothing)
                     Else
@@ -895,9 +899,6 @@ Module ModCCP
             pgHeight = sheight / ImgHt * gdImaging.GetHeight(ocrBuffer)
             pgWidth = swidth / imgwid * gdImaging.GetWidth(ocrBuffer)
 
-            pgLeft = 1100
-            pgWidth = 450
-
             myIRLib.OCRThickenCharacters = False
             myIRLib.OCRRemUnderlines = False
             myIRLib.OCRRemoveGridLines = True
@@ -1208,8 +1209,8 @@ Module ModCCP
             intReplaced += 1
         End If
 
-        Dim BarParts(10) As String
-        Dim FieldParts(10) As String
+        Dim BarParts(15) As String
+        Dim FieldParts(15) As String
         For i = 0 To UBound(BarParts)
             BarParts(i) = ""
         Next
@@ -1220,6 +1221,7 @@ Module ModCCP
         ' "%bar1". GetFileName instead prepends "|" and maps from index 1.
         If Trim(inBarcode) <> "" Then
             Dim mybars As String() = Split(inBarcode, "|")
+            strNumBarcodes = (UBound(mybars) + 1).ToString
             For i = 0 To UBound(mybars)
                 BarParts(i) = mybars(i)
                 If i >= 15 Then
@@ -1236,7 +1238,6 @@ Module ModCCP
                 End If
             Next
         End If
-        strNumBarcodes = (i + 1).ToString
         strOutput = Replace(strOutput, "%NumBarcodes", strNumBarcodes, 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "[Barcode1]", BarParts(0), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "[Barcode2]", BarParts(1), 1, -1, CompareMethod.Text)
@@ -1260,6 +1261,7 @@ Module ModCCP
         strOutput = Replace(strOutput, "%bar7", BarParts(6), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%bar8", BarParts(7), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%bar9", BarParts(8), 1, -1, CompareMethod.Text)
+        strOutput = Replace(strOutput, "%Barcode10", BarParts(9), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%Barcode1", BarParts(0), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%Barcode2", BarParts(1), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%Barcode3", BarParts(2), 1, -1, CompareMethod.Text)
@@ -1269,7 +1271,6 @@ Module ModCCP
         strOutput = Replace(strOutput, "%Barcode7", BarParts(6), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%Barcode8", BarParts(7), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%Barcode9", BarParts(8), 1, -1, CompareMethod.Text)
-        strOutput = Replace(strOutput, "%Barcode10", BarParts(9), 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%AllBarcodes", inBarcode, 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%AllBars", inBarcode, 1, -1, CompareMethod.Text)
         strOutput = Replace(strOutput, "%field10", FieldParts(9), 1, -1, CompareMethod.Text)
@@ -1709,6 +1710,7 @@ ExitSub:
 
             End If
 
+            strFileName = Replace(strFileName, "%barcode10", MyParts(10), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%barcode1", MyParts(1), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Barcode2", MyParts(2), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Barcode3", MyParts(3), , , CompareMethod.Text)
@@ -1718,7 +1720,7 @@ ExitSub:
             strFileName = Replace(strFileName, "%Barcode7", MyParts(7), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Barcode8", MyParts(8), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Barcode9", MyParts(9), , , CompareMethod.Text)
-            strFileName = Replace(strFileName, "%barcode10", MyParts(10), , , CompareMethod.Text)
+            strFileName = Replace(strFileName, "%bar10", MyParts(10), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Bar1", MyParts(1), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Bar2", MyParts(2), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Bar3", MyParts(3), , , CompareMethod.Text)
@@ -1728,7 +1730,6 @@ ExitSub:
             strFileName = Replace(strFileName, "%Bar7", MyParts(7), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Bar9", MyParts(9), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "%Bar8", MyParts(8), , , CompareMethod.Text)
-            strFileName = Replace(strFileName, "%bar10", MyParts(10), , , CompareMethod.Text)
 
             strFileName = Replace(strFileName, "[barcode1]", MyParts(1), , , CompareMethod.Text)
             strFileName = Replace(strFileName, "[Barcode2]", MyParts(2), , , CompareMethod.Text)
@@ -1779,8 +1780,7 @@ ErrHandler:
         blnFound = False
         blnStop = False
         lngHits = 0
-        ' Room for 51 hits. A 52nd match makes GetRegexHits fail, report the error, and return 0,
-        ' so nothing is drawn.
+        ' Room for 51 hits; GetRegexHits grows the array for more.
         ReDim strFound(50)
         ' "xx" is passed as RemoveWord, so any "xx" inside a match is removed before that text is
         ' searched for on the page.
@@ -1847,6 +1847,7 @@ ErrHandler:
                     result = System.Text.RegularExpressions.Regex.Replace(result, RemoveWord, "")
                 End If
 
+                If i > UBound(Patterns) Then ReDim Preserve Patterns(i)
                 Patterns(i) = result
                 i = i + 1
             Next
@@ -1882,11 +1883,12 @@ ErrHandler:
     ''' comma, or a Nothing strCC.
     ''' </summary>
     Public Function SendgridMail(ByVal Sendcount As Integer, ByVal blnEnableSSL As Boolean, ByVal sendto As String, ByVal body As String, ByVal subject As String, ByVal strEmailFrom As String, ByVal strCC As String) As Boolean
+        Dim Message As New MailMessage
+        Dim smtp As SmtpClient = Nothing
         Try
 
             Dim ProgPath As String
             ProgPath = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
-            Dim Message As New MailMessage
             ' The sender is the signed-in user's address when set, otherwise a fixed default; the
             ' strEmailFrom argument is always overwritten.
             If CurrentUser.EmailAddress = "" Then
@@ -1929,14 +1931,14 @@ ErrHandler:
             Next
 
 
-            Dim smtp As SmtpClient = New SmtpClient
+            smtp = New SmtpClient
             smtp.UseDefaultCredentials = False
             smtp.Credentials = New System.Net.NetworkCredential("SMTP_USER_PLACEHOLDER", "SMTP_PASSWORD_PLACEHOLDER")
             smtp.Port = 587
             smtp.Host = "smtp.sendgrid.com"
-            smtp.EnableSsl = True
+            smtp.EnableSsl = False
             If blnEnableSSL Then
-                smtp.EnableSsl = False
+                smtp.EnableSsl = True
             End If
 
             smtp.Send(Message)
@@ -1947,6 +1949,9 @@ ErrHandler:
             WriteLog("Error Sending email through " & ModDB.IREmail.SMTPServer & " for " & vbCrLf & " (" & Err.Description & ")", 1)
             Dim strError As String = "Email Send failed: " & ex.Message
             Return False
+        Finally
+            Message.Dispose()
+            If smtp IsNot Nothing Then smtp.Dispose()
         End Try
 
     End Function
