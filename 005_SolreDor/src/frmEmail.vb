@@ -19,8 +19,11 @@ Public Class frmEmail
         Dim bRet As Boolean
         Try
             ' The settings are copied from the controls on every click, before the PDF is saved.
-            ' Only the first box of each password pair is stored. The confirm boxes only change
-            ' colour, so a mismatch does not stop the send.
+            ' Only the first box of each password pair is stored, once it matches its confirm box.
+            If chkEncrypt.Checked AndAlso (txtOwner1.Text <> txtOwner2.Text OrElse (txtUser1.Visible AndAlso txtUser1.Text <> txtUser2.Text)) Then
+                MsgBox("The password and its confirmation do not match.")
+                Exit Sub
+            End If
             PDFSettings.PDFDisallowCutCopy = chkDisableCopy.Checked
             PDFSettings.PDFDisallowPrint = chkDisablePrint.Checked
             PDFSettings.PDFDisallowModify = chkDisableModify.Checked
@@ -93,6 +96,7 @@ Public Class frmEmail
             Me.Cursor = Cursors.Default
         Catch ex As Exception
             Me.Cursor = Cursors.Default
+            DesktopAlert.Show("Email Send failed: " & ex.Message, ChrW(&HF005).ToString(), eSymbolSet.Awesome, Color.Empty, eDesktopAlertColor.Red, eAlertPosition.BottomRight, 7, _RunningAlertId, AddressOf AlertClicked)
         End Try
 
     End Sub
@@ -160,9 +164,17 @@ Public Class frmEmail
             Else
                 mail.Subject = IRSession.ProductName & " Email Attachment"
             End If
-            ' The text is appended to the existing HTML rather than replacing it. It goes in as
-            ' raw HTML, so line breaks typed in the body box collapse.
-            mail.HTMLBody = mail.HTMLBody & txtEmailBOdy.Text
+            ' The text goes in as encoded HTML with its line breaks, at the start of the existing
+            ' body (before any signature).
+            Dim bodyHtml As String = System.Net.WebUtility.HtmlEncode(txtEmailBOdy.Text).Replace(vbCrLf, "<br>").Replace(vbLf, "<br>")
+            Dim existingHtml As String = If(mail.HTMLBody, "")
+            Dim bodyStart As Integer = existingHtml.IndexOf("<body", StringComparison.OrdinalIgnoreCase)
+            If bodyStart >= 0 Then bodyStart = existingHtml.IndexOf(">", bodyStart)
+            If bodyStart >= 0 Then
+                mail.HTMLBody = existingHtml.Insert(bodyStart + 1, bodyHtml)
+            Else
+                mail.HTMLBody = existingHtml & bodyHtml
+            End If
             ' Display(True) is modal, so this call returns only when the user closes the Outlook
             ' window. The user sends from there, and True means the window opened, not that mail
             ' went out.
@@ -177,7 +189,7 @@ Public Class frmEmail
     Public Function sendGmail() As Boolean
         Dim bReturn As Boolean
         Try
-            Dim mail As New MailMessage()
+            Using mail As New MailMessage()
             Dim SmtpServer As New SmtpClient("smtp.gmail.com")
             mail.From = New MailAddress(txtemailTo.Text)
             mail.To.Add(txtemailTo.Text)
@@ -198,6 +210,7 @@ Public Class frmEmail
             SmtpServer.Send(mail)
             MessageBox.Show("mail Send")
             bReturn = True
+            End Using
         Catch ex As Exception
             bReturn = False
         End Try
