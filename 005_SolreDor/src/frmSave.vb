@@ -80,10 +80,10 @@ Public Class frmSave
         If chksaveToPDFA.Checked = True Then
             ' Unchecking these raises their CheckedChanged handlers, which hide the password
             ' fields before the boxes are locked.
-            chkEncrypt.Checked = False
             chkDisableCopy.Checked = False
             chkDisablePrint.Checked = False
             chkDisableModify.Checked = False
+            chkEncrypt.Checked = False
         End If
         chkEncrypt.Enabled = Not chksaveToPDFA.Checked
         chkDisableCopy.Enabled = Not chksaveToPDFA.Checked
