@@ -279,10 +279,10 @@ Public Class frmEmail
     ''' </summary>
     Private Sub chksaveToPDFA_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chksaveToPDFA.CheckedChanged
         If chksaveToPDFA.Checked = True Then
-            chkEncrypt.Checked = False
             chkDisableCopy.Checked = False
             chkDisablePrint.Checked = False
             chkDisableModify.Checked = False
+            chkEncrypt.Checked = False
         End If
 
         ' These boxes are disabled while PDF/A is on. Unchecking PDF/A enables them again but does
