@@ -326,10 +326,10 @@ Public Class frmEmail
 
         If chksaveToPDFA.Checked = True Then
 
-            chkEncrypt.Checked = False
             chkDisableCopy.Checked = False
             chkDisablePrint.Checked = False
             chkDisableModify.Checked = False
+            chkEncrypt.Checked = False
         End If
         chkEncrypt.Enabled = Not chksaveToPDFA.Checked
         chkDisableCopy.Enabled = Not chksaveToPDFA.Checked
