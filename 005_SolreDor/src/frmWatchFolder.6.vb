@@ -19,6 +19,7 @@ Partial Public Class frmWatchFolder
 #Region "Obsolete"
     <Obsolete>
     Private Function ProcessWorkflows(guid As String, filename As String, strdestfile As String, inDocType As String, wfDataSet As DataSet) As Boolean
+        Dim PdfDoc As GdPicturePDF = Nothing
         Try
             Dim TaskTmpLocation As String
 
@@ -45,7 +46,7 @@ Partial Public Class frmWatchFolder
             Dim infrStartRow As Integer = 0
             Dim infNewCount As Integer = 0
             Dim infraction As String = ""
-            Dim PdfDoc As New GdPicturePDF
+            PdfDoc = New GdPicturePDF
             PdfDoc.LoadFromFile(filename, True)
 
             ' OCR runs before any rule so that the text searches below can find text in image-only
@@ -68,7 +69,7 @@ Partial Public Class frmWatchFolder
                 redactMethod = wfrow("RedactionMethod")
                 taskparams = wfrow("TaskParams")
                 rtbLogging.Text = rtbLogging.Text & "  -Processing Workflow rule: " & taskname & vbCrLf
-                infrStartRow = lvInfractions.Items.Count - 1
+                infrStartRow = lvInfractions.Items.Count
                 If infrStartRow < 0 Then
                     infrStartRow = 0
                 End If
@@ -162,8 +163,9 @@ Partial Public Class frmWatchFolder
             Return True
 
         Catch ex As Exception
-            ' Any exception returns False without logging. The document may be left unsaved and
-            ' unclosed.
+            ' Any exception returns False without logging. The document may be left unsaved; it is
+            ' closed.
+            If PdfDoc IsNot Nothing Then PdfDoc.CloseDocument()
             Return False
         End Try
     End Function
@@ -238,7 +240,6 @@ Partial Public Class frmWatchFolder
             ' already raised.
             File.Move(InFile, InFile & ".rejected")
             WriteLog("MoveFile: Error moving the file " & InFile, 1)
-            ModuleStartUp.mvarExceptionCount += 1
             ' The tile shows the session exception count, not only this batch's rejects.
             batchexceptions = ModuleStartUp.mvarExceptionCount
             If IntPageCount > 0 Then
@@ -303,10 +304,10 @@ Partial Public Class frmWatchFolder
         For i = 0 To S.GetUpperBound(0)
             Pr = CType(S(i), System.Diagnostics.Process)
 
-            If Not Pr.HasExited Then
-                Try
-                    ' Reading Modules throws for processes this one cannot inspect. Those are
-                    ' skipped by the empty Catch.
+            Try
+                If Not Pr.HasExited Then
+                    ' Reading Modules (or HasExited) throws for processes this one cannot
+                    ' inspect. Those are skipped by the empty Catch.
                     Dim mc As ProcessModuleCollection = Pr.Modules
                     For j = 0 To mc.Count - 1
                         ' The comparison ignores case. Only files loaded as modules (exe or dll)
@@ -316,9 +317,9 @@ Partial Public Class frmWatchFolder
                             Exit For
                         End If
                     Next
-                Catch ex As Exception
-                End Try
-            End If
+                End If
+            Catch ex As Exception
+            End Try
         Next
         Return Procs
 
@@ -414,11 +415,11 @@ Partial Public Class frmWatchFolder
             Dim sqlstr As String = "SELECT  ID, FileName, ProfileName, WorkFlow,  LastStep, ExtractedText, ExtractedBarcodes, CreatedDate, PagesProcessedCount  from DocsProcessed where Status like 'Complete%' "
             If DateInputWatch.IsEmpty Then
             Else
-                ' Access needs # date delimiters, and other databases take a quoted string.
-                ' ToShortDateString follows the current culture, so the database must parse that
-                ' format.
+                ' Access needs # date delimiters, here in year-month-day form, and other databases
+                ' take a quoted string. ToShortDateString follows the current culture, so the
+                ' database must parse that format.
                 If IRSession.AuditDBType.ToLower = "access" Then
-                    sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     sqlstr = sqlstr & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -445,7 +446,7 @@ Partial Public Class frmWatchFolder
 
                 If DateInputWatch.IsEmpty Then
                 Else
-                    sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 End If
 
             Else
@@ -473,7 +474,7 @@ Partial Public Class frmWatchFolder
             TabItemDetails.Text = "Splits Created"
             TabItemDetails.Visible = True
         Catch ex As Exception
-
+            WriteLog("   mtProcessed_Click Exception " & ex.Message, 1)
         End Try
 
     End Sub
@@ -489,12 +490,12 @@ Partial Public Class frmWatchFolder
         sTabControlWatching.SelectedTab = tabAudit
 
         Dim ds As New DataSet
-        Dim sqlstr As String = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate  from DocsProcessed where Status='Pending' or Status='Releasing' "
+        Dim sqlstr As String = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate  from DocsProcessed where (Status='Pending' or Status='Releasing') "
 
         If DateInputWatch.IsEmpty Then
         Else
             If IRSession.AuditDBType.ToLower = "access" Then
-                sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
                 sqlstr = sqlstr & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
@@ -531,7 +532,7 @@ Partial Public Class frmWatchFolder
         If DateInputWatch.IsEmpty Then
         Else
             If IRSession.AuditDBType.ToLower = "access" Then
-                sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
                 sqlstr = sqlstr & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
@@ -640,7 +641,9 @@ Partial Public Class frmWatchFolder
         If DateInputWatch.IsEmpty Then
         Else
             If IRSession.AuditDBType.ToLower = "access" Then
+                sqlstr = sqlstr & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
+                sqlstr = sqlstr & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
         End If
         ds = getDataSet(sqlstr, strPrivacyAuditConn, IRSession.AuditDBType)
