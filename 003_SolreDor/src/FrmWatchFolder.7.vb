@@ -472,7 +472,7 @@ missingword:
         strSQL = "SELECT ID, FileName, ProfileName, WorkFlow, ExtractedText, ExtractedBarcodes, CreatedDate  from DocsProcessed where (Status='Pending' or Status='Releasing') "
         If (Not DateInputWatch.IsEmpty) Then
             If IRSession.AuditDBType.ToLower = "access" Then
-                strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
                 strSQL &= " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
@@ -506,7 +506,7 @@ missingword:
         strSQL = "SELECT ID, FileName, profileName, Status, LastStep, Description, Createddate FROM DocsProcessed WHERE STATUS like '%Rejected%' "
         If (Not DateInputWatch.IsEmpty) Then
             If IRSession.AuditDBType.ToLower = "access" Then
-                strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                strSQL &= " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
             Else
                 strSQL &= " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
             End If
