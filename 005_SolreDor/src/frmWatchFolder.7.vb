@@ -23,13 +23,13 @@ Partial Public Class frmWatchFolder
             Dim DSRegulations As New DataSet
             Dim sql As String = ""
 
-            ' Access needs #...# around date literals; the other database type gets a quoted
-            ' string. ToShortDateString follows the current culture, so the database must accept
-            ' that format.
+            ' Access needs #...# around date literals, here in year-month-day form; the other
+            ' database type gets a quoted string. ToShortDateString follows the current culture,
+            ' so the database must accept that format.
             If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
                 sql = "SELECT ID, UserEmail, SourcePath, InfractionCount, InfractionTypes, CreatedDate FROM FileInfractions  "
                 If DateInputWatch.IsEmpty = False Then
-                    sql = sql & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 End If
             Else
                 sql = "SELECT ID, UserEmail, SourcePath, InfractionCount, InfractionTypes, CreatedDate FROM FileInfractions  "
@@ -73,7 +73,7 @@ Partial Public Class frmWatchFolder
             If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
                 sql = "SELECT ID, UserEmail, FilePath, PrivScript, InfractionText, PageNumber,  InspectionDate FROM DetailedINfractions  "
                 If DateInputWatch.IsEmpty = False Then
-                    sql = sql & " WHERE InspectionDate >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " WHERE InspectionDate >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 End If
             Else
                 sql = "SELECT ID, UserEmail, FilePath, PrivScript, InfractionText, PageNumber,  InspectionDate FROM DetailedINfractions "
@@ -131,7 +131,7 @@ Partial Public Class frmWatchFolder
             sql = "SELECT count(ID) as SearchCount FROM DocsProcessed WHERE STATUS='QC' "
             If DateInputWatch.IsEmpty = False Then
                 If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
-                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     sql = sql & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -151,7 +151,7 @@ Partial Public Class frmWatchFolder
             sql = "SELECT count(ID) as SearchCount FROM DocsProcessed WHERE STATUS='Completed' "
             If DateInputWatch.IsEmpty = False Then
                 If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
-                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     sql = sql & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -170,7 +170,7 @@ Partial Public Class frmWatchFolder
             sql = "SELECT count(ID) as SearchCount FROM DocsProcessed WHERE STATUS LIKE '%Rejected%' "
             If DateInputWatch.IsEmpty = False Then
                 If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
-                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     sql = sql & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -200,7 +200,7 @@ Partial Public Class frmWatchFolder
             sql = "SELECT count(ID) as SearchCount FROM FileInfractions  "
             If DateInputWatch.IsEmpty = False Then
                 If ModCCP.IRSession.AuditDBType.ToLower = "access" Then
-                    sql = sql & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    sql = sql & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", System.Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     sql = sql & " WHERE CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -358,12 +358,12 @@ Partial Public Class frmWatchFolder
     Public Sub UIUpdateThreads(ByVal ThreadID As Integer, ByVal strText As String)
         SyncLock (clsWorkerThread.SyncLockObj)
             If lstThreads.Items.Count > 0 Then
-                For ItemCount As Integer = 0 To 3
+                For ItemCount As Integer = 0 To lstThreads.Items.Count - 1
                     Dim currentItem As ThreadItem = CType(lstThreads.Items(ItemCount), ThreadItem)
                     If (currentItem.Worker.ThreadId = ThreadID) Then
                         currentItem.Caption = "Thread " & ThreadID & ": " & strText
                         currentItem.StartTime = Now.ToString
-                        TreeGXThreads.Nodes(0).Nodes(ItemCount).Text = strText
+                        TreeGXThreads.Nodes(0).Nodes(ThreadID - 1).Text = strText
                         Exit For
                     End If
                 Next
