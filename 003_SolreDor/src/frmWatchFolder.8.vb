@@ -64,7 +64,7 @@ Partial Public Class frmWatchFolder
                 If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
                     strSQL = "SELECT ID, UserEmail, FilePath, PrivScript, InfractionText, PageNumber,  InspectionDate FROM DetailedINfractions  "
                     If DateInputWatch.IsEmpty = False Then
-                        strSQL = strSQL & " WHERE InspectionDate >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                        strSQL = strSQL & " WHERE InspectionDate >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                     End If
                 Else
                     strSQL = "SELECT ID, UserEmail, FilePath, PrivScript, InfractionText, PageNumber,  InspectionDate FROM DetailedINfractions "
@@ -118,7 +118,7 @@ Partial Public Class frmWatchFolder
             Dim counters As DataRow
             If DateInputWatch.IsEmpty = False Then
                 If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
-                    strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                    strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                 Else
                     strSQL = strSQL & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                 End If
@@ -135,7 +135,7 @@ Partial Public Class frmWatchFolder
                 strSQL = "SELECT count(ID) as SearchCount FROM DocsProcessed WHERE STATUS='Completed' "
                 If DateInputWatch.IsEmpty = False Then
                     If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
-                        strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                        strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                     Else
                         strSQL = strSQL & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                     End If
@@ -153,7 +153,7 @@ Partial Public Class frmWatchFolder
                 strSQL = "SELECT count(ID) as SearchCount FROM DocsProcessed WHERE STATUS LIKE '%Rejected%' "
                 If DateInputWatch.IsEmpty = False Then
                     If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
-                        strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                        strSQL = strSQL & " AND CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                     Else
                         strSQL = strSQL & " AND CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                     End If
@@ -179,7 +179,7 @@ Partial Public Class frmWatchFolder
                 strSQL = "SELECT count(ID) as SearchCount FROM FileInfractions  "
                 If DateInputWatch.IsEmpty = False Then
                     If (ModCCP.IRSession.AuditDBType.ToLower = "access") Then
-                        strSQL = strSQL & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToShortDateString & "#;"
+                        strSQL = strSQL & " WHERE CREATEDDATE >= #" & DateInputWatch.Value.ToString("yyyy-MM-dd", Globalization.CultureInfo.InvariantCulture) & "#;"
                     Else
                         strSQL = strSQL & " WHERE CREATEDDATE >= '" & DateInputWatch.Value.ToShortDateString & "';"
                     End If
