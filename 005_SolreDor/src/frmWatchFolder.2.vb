@@ -117,7 +117,7 @@ Partial Public Class frmWatchFolder
             End If
 
         Catch ex As Exception
-
+            WriteLog("WatchFolder frmWatchFolder_Load: " & ex.ToString, 1)
         End Try
 
     End Sub
@@ -341,7 +341,7 @@ Partial Public Class frmWatchFolder
             btnStart.Enabled = True
 
         Catch ex As Exception
-
+            WriteLog("WatchFolder reloadCurrentDBDocTypes: " & ex.ToString, 1)
         End Try
     End Sub
 
