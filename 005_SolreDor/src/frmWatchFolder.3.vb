@@ -89,11 +89,7 @@ Partial Public Class frmWatchFolder
                         Dim profileCell As DevComponents.AdvTree.Cell
                         profileCell = New DevComponents.AdvTree.Cell
                         If IRSession.ProcessFolder = True Then
-                            ' When the node is not selected, DocTypeName keeps the value from the
-                            ' previous profile.
-                            If Me.AdvTreeDocTypes.Nodes.Item(0).Nodes(ProfileLoopCount).IsSelected = True Then
-                                DocTypeName = AdvTreeDocTypes.Nodes(0).Nodes(ProfileLoopCount).Text
-                            End If
+                            DocTypeName = AdvTreeDocTypes.Nodes(0).Nodes(ProfileLoopCount).Text
                         Else
                             DocTypeName = MiningPropsArray(loopCtr).DocumentType
                         End If
