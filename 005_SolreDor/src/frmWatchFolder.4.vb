@@ -112,6 +112,7 @@ Partial Public Class frmWatchFolder
             For i = 1 To maxFiles
 
                 checkSvcStatus()
+                Dim fileExceptionStart As Integer = mvarExceptionCount
 
                 GdViewerWatch.CloseDocument()
                 ' The tiles show the counts from before this file is processed.
@@ -137,6 +138,7 @@ Partial Public Class frmWatchFolder
                 extractedFile = Temp_Path() & UniqueID & ".tif"
                 screenfile = Temp_Path() & UniqueID & ".jpg"
                 WriteLog("  Processing " & Path.GetFileName(docTitle), 1)
+                nImages = 0
                 ' The row is written as Pending before any conversion, so files that are rejected
                 ' or sent to QA still have a record.
                 DBAddDocumentProcessed(filePath, CurrentUser.EmailAddress, ProfileName, UniqueID, "", nImages, MiningProps.WorkflowName, "", "Pending", "Pending")
@@ -190,7 +192,6 @@ Partial Public Class frmWatchFolder
                 Thread.Sleep(100)
 
                 docType = ""
-                objPDFDoc = New GdPicturePDF
                 ' The extension is upper-cased, so matching ignores case. From here on filePath
                 ' may point to the converted PDF, while workingFile always keeps the original for
                 ' reject, QA, workflow and rename.
@@ -210,7 +211,7 @@ Partial Public Class frmWatchFolder
 
                         If nImages = 0 Then
                             DBAddException(UniqueID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
-                            RejectFile(UniqueID, filePath, 0)
+                            RejectFile(UniqueID, workingFile, 0)
                             Continue For
                         Else
                             ActiveFile.ActiveImage = extractedFile
@@ -219,6 +220,7 @@ Partial Public Class frmWatchFolder
                     Case ".HTML", ".HTM"
                         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
                         IRServices.COnvertHTMLtoPDF(filePath, sString)
+                        Me.Cursor = System.Windows.Forms.Cursors.Default
                         filePath = sString
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         docType = "image"
@@ -235,6 +237,7 @@ Partial Public Class frmWatchFolder
                         ' ConvertImageToPDF returned in it.
                         nImages = 1
                     Case ".PDF"  ' Any other file type needs to be converted to PDF so that barcodes and the mining text can be found.
+                        objPDFDoc = New GdPicturePDF
                         objPDFDoc.LoadFromFile(filePath, False)
                         objPDFDoc.GetStat()
                         docType = GetDocType(objPDFDoc)
@@ -257,12 +260,11 @@ Partial Public Class frmWatchFolder
                 End Select
 
                 If nImages = 0 Then
-                    mvarExceptionCount = mvarExceptionCount + 1
                     DBAddException(UniqueID, "Word Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                    RejectFile(UniqueID, workingFile, 0)
                 Else
-                    ' mvarExceptionCount is not reset between files. After one file counts an
-                    ' exception, every later file in this cycle goes to RejectFile.
-                    If mvarExceptionCount = 0 Then
+                    ' Only an exception counted for this file sends it to RejectFile.
+                    If mvarExceptionCount = fileExceptionStart Then
                         ' This counts files that got past conversion, including ones later sent to
                         ' QA or rejected by a workflow. The field is never reset here, so it keeps
                         ' adding up across cycles.
