@@ -92,9 +92,8 @@ Partial Public Class frmWatchFolder
                 MiningProps.BackupFolder = BackupFolder
             End If
 
-            ' This method resets mvarExceptionCount only here, before the loop. Once any row
-            ' raises it, each later row in this pass reaches the Else branch at the gate below and
-            ' is rejected.
+            ' mvarExceptionCount is reset only here, before the loop; the gate below compares it
+            ' with its value at the start of each row.
             mvarExceptionCount = 0
             rtbLogging.Text = rtbLogging.Text & ""
 
@@ -105,13 +104,11 @@ Partial Public Class frmWatchFolder
 
                 With WFSet.Tables(0).Rows(i - 1)
 
-                    ' This runs before LoadProfileDBSettings, so WorkflowDataSet follows the
-                    ' WorkflowName already in MiningProps when the row starts. On later rows that
-                    ' is the previous row's profile.
+                    ' The row's profile is loaded first, so WorkflowDataSet follows its workflow.
+                    LoadProfileDBSettings(.Item("ProfileName"), MiningProps)
                     If MiningProps.WorkflowName <> "" Then
                         WorkflowDataSet = DBLoadWorkFlowTaskstoDataSet(MiningProps.WorkflowName)
                     End If
-                    LoadProfileDBSettings(.Item("ProfileName"), MiningProps)
 
                     sourcefile = .Item("SourceFile")
                     rtbLogging.Text = rtbLogging.Text & " Processing " & Path.GetFileName(sourcefile) & vbCrLf
@@ -128,6 +125,7 @@ Partial Public Class frmWatchFolder
 
                     tifname = Temp_Path() & DocumentGUID & ".tif"
                     jpgname = Temp_Path() & DocumentGUID & ".jpg"
+                    Dim docExceptionStart As Integer = mvarExceptionCount
 
                     ' Cleared per row so a profile without mining does not carry the previous
                     ' row's results into the confidence check or the release name.
@@ -170,7 +168,7 @@ Partial Public Class frmWatchFolder
                         GdViewerWatch.DisplayFirstPage()
                         GdViewerWatch.SetZoomFitViewer()
 
-                        dbUpdateDocumentLastStep(ActiveFile.UniqueID, "Viewing")
+                        dbUpdateDocumentLastStep(DocumentGUID, "Viewing")
                         Application.DoEvents()
 
                     End If
@@ -181,7 +179,7 @@ Partial Public Class frmWatchFolder
                     ' extensions pass through with sourcefile unchanged.
                     DocType = ""
 
-                    Dim pdf As New GdPicturePDF()
+                    Dim pdf As GdPicturePDF = Nothing
 
                     Select Case strSourceExt.ToUpper
                         Case ".RTF", ".DOCX"
@@ -199,22 +197,29 @@ Partial Public Class frmWatchFolder
                                 PageCount = IRServices.ConvertPDF2TIF(sourcefile, tifname, False, PBarPage, lblPage)
                                 If PageCount = 0 Then
                                     DBAddException(DocumentGUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
-                                    RejectFile(DocumentGUID, sourcefile, 0)
+                                    RejectFile(DocumentGUID, ProcessPath, 0)
                                     Continue For
                                 End If
                                 ActiveFile.ActiveImage = tifname
                             End If
 
                         ' The HTML branch produces only a PDF. It writes no TIF and does not set
-                        ' PageCount or ActiveImage.
+                        ' PageCount or ActiveImage. A failed conversion rejects the file.
                         Case ".HTML", ".HTM"
                             Me.Cursor = Cursors.WaitCursor
-                            IRServices.COnvertHTMLtoPDF(sourcefile, newFileName)
+                            If IRServices.COnvertHTMLtoPDF(sourcefile, newFileName) = False Then
+                                Me.Cursor = Cursors.Default
+                                DBAddException(DocumentGUID, "HTML Conversion", "COnvertHTMLtoPDF", "The File could not be converted to PDF")
+                                RejectFile(DocumentGUID, ProcessPath, 0)
+                                Continue For
+                            End If
+                            Me.Cursor = Cursors.Default
                             sourcefile = newFileName
 
                         Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                             DocType = "image"
                             ActiveFile.ActiveImage = sourcefile
+                            tifname = sourcefile
                             rtbLogging.Text = rtbLogging.Text & "   -Converting Tif to PDF on " & Path.GetFileName(sourcefile) & vbCrLf
                             If IRServices.ConvertImageToPDF(sourcefile, newFileName, IRSession.RenderDPI, PageCount) = False Then
                                 DBAddException(DocumentGUID, "Image Conversion", "ConvertImageToPDF", "The File could not be converted to PDF")
@@ -227,6 +232,7 @@ Partial Public Class frmWatchFolder
                             PageCount = 1
 
                         Case ".PDF"
+                            pdf = New GdPicturePDF()
                             pdf.LoadFromFile(sourcefile, False)
                             pdf.GetStat()
                             DocType = GetDocType(pdf)
@@ -247,7 +253,7 @@ Partial Public Class frmWatchFolder
                             End If
                     End Select
 
-                    If mvarExceptionCount = 0 Then
+                    If mvarExceptionCount = docExceptionStart Then
 
                         ' Counted as processed once converted, even if the document later goes to
                         ' QA or a workflow rejects it.
@@ -303,7 +309,7 @@ Partial Public Class frmWatchFolder
                                 End If
 
                                 'No QA required release the file
-                                WatchReleaseFile(DocumentGUID, sourcefile, activeImageFileName, barresults, strOCRResults)
+                                If WatchReleaseFile(DocumentGUID, sourcefile, activeImageFileName, barresults, strOCRResults) = False Then Continue For
                             Else
 
                                 rtbLogging.Text = rtbLogging.Text & "   -Confidence levels Rejected to QA: " & strOCRConfidence & vbCrLf
@@ -338,7 +344,7 @@ Partial Public Class frmWatchFolder
                             Else
                                 rtbLogging.Text = rtbLogging.Text & "  -Releasing File" & vbCrLf
                                 'no workflow just release the file to the destination Folder
-                                WatchReleaseFile(DocumentGUID, sourcefile, activeImageFileName, barresults, strOCRResults)
+                                If WatchReleaseFile(DocumentGUID, sourcefile, activeImageFileName, barresults, strOCRResults) = False Then Continue For
 
                             End If
 
@@ -352,8 +358,7 @@ Partial Public Class frmWatchFolder
                     Application.DoEvents()
                     Thread.Sleep(IRSession.SleepWait)
 
-                    ' Marked Completed after release or workflow, whatever WatchReleaseFile
-                    ' returned.
+                    ' Marked Completed after a workflow or a successful release.
                     dbUpdateDocumentStatus(DocumentGUID, "Completed", "", 0)
 
                     GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
@@ -411,10 +416,10 @@ Partial Public Class frmWatchFolder
                 bardata = inOCRConfidence.Split("|")
                 ocrdata = inocrresults.Split("|")
                 For i = 0 To 2
-                    ' A position is checked only when at least one more field follows it, so
-                    ' "92|55|" (3 fields) checks 92 and 55, while a lone "92" is never checked. At
-                    ' most the first three positions are looked at.
-                    If bardata.Length > i + 1 Then
+                    ' A position is checked when the split has a non-empty field there, so "92|55"
+                    ' and "92|55|" both check 92 and 55, and a lone "92" checks 92. At most the
+                    ' first three positions are looked at.
+                    If bardata.Length > i AndAlso bardata(i) <> "" Then
                         ' An empty result at a checked position fails the document even if its
                         ' confidence is high. If the results string has fewer fields than the
                         ' confidence string, the index error is caught and the document also
@@ -437,7 +442,7 @@ Partial Public Class frmWatchFolder
                 ocrdata = inbarresults.Split("|")
 
                 For i = 0 To 2
-                    If bardata.Length > i + 1 Then
+                    If bardata.Length > i AndAlso bardata(i) <> "" Then
                         If ocrdata(i).Length = 0 Then
                             Return False
                         Else
@@ -521,13 +526,12 @@ Partial Public Class frmWatchFolder
                 Try
                     Directory.CreateDirectory(Path.GetDirectoryName(outDestPath))
                 Catch ex As Exception
-                    ' A directory failure rejects the document but does not stop the move attempt
-                    ' below.
+                    ' A directory failure rejects the document and returns False.
                     mvarExceptionCount += 1
                     batchexceptions = mvarExceptionCount
                     dbUpdateDocumentStatus(inGUID, "Rejected", "Problem creating destination directory.", 0)
                     DBAddException(inGUID, "CreateDirectory", "CreateDirectory", "Problem creating destination directory.")
-
+                    Return False
                 End Try
             End If
 
