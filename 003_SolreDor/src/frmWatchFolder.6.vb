@@ -182,7 +182,7 @@ Partial Public Class frmWatchFolder
                     xIMGNumPages = IRServices.ConvertPDF2TIF(FileName, tempOCRFile, False, PBarPage, lblPage)
                     If xIMGNumPages = 0 Then
                         DBAddException(fileGUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
-                        RejectFile(fileGUID, FileName, 0)
+                        RejectFile(fileGUID, tiffFile, 0)
                         Continue For
                     End If
                     ActiveFile.ActiveImage = tempOCRFile
