@@ -94,8 +94,8 @@ Partial Public Class frmWatchFolder
 
 
     ''' <summary>
-    ''' Any exception ends this handler silently, leaving the controls as far as they had been
-    ''' changed.
+    ''' Any exception ends this handler with a message box, leaving the controls as far as they
+    ''' had been changed.
     ''' </summary>
     Private Sub btnStartCollection_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         'Initializes the settings for the processing packages besed on the watch types selected
@@ -176,7 +176,7 @@ Partial Public Class frmWatchFolder
             CircularProgress1.IsRunning = True
             TimerWatch.Start()
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -215,6 +215,7 @@ Partial Public Class frmWatchFolder
     End Sub
 
     Private Sub btnProcessFolder_Click(sender As Object, e As EventArgs) Handles btnProcessFolder.Click
+        If AdvTreeDocTypes.SelectedNode Is Nothing Then Exit Sub
         tsProgress.Show()
         CircularProgress1.Visible = True
         IRSession.ProcessFolder = True
