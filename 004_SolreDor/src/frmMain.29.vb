@@ -512,7 +512,7 @@ Partial Public Class frmMain
             ' A page with no text layer returns 0 before any list or highlight change.
             If CurrentTextPage.Length = 0 Then Return 0
 
-            ' GetRegexHits fills at most 51 slots, 0 to 50.
+            ' 51 slots, 0 to 50; GetRegexHits grows the array for more.
             Dim RegexList(50) As String
             searchRegexString = inpattern
             Dim TotalTextFound As Integer = 0

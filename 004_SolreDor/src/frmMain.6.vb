@@ -613,8 +613,7 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Returns the number of matches copied into Patterns, 0 when nothing matches, and -1 after
-    ''' logging any exception. Patterns must already be large enough for every match; one more match
-    ''' than its length overflows and ends in -1.
+    ''' logging any exception. Patterns grows when it is too short for every match.
     ''' </summary>
     Private Function GetRegexHits(inSearch As String, myRegex As String, ByRef Patterns As String(), RemoveWord As String) As Integer
 
@@ -640,6 +639,7 @@ Partial Public Class frmMain
                 End If
                 ' Line breaks inside a match are removed, so a value that spans two lines comes
                 ' back joined into one string.
+                If i > UBound(Patterns) Then ReDim Preserve Patterns(i)
                 Patterns(i) = strSearch.Replace(vbCr, "").Replace(vbLf, "")
                 i = i + 1
             Next
