@@ -671,10 +671,9 @@ Partial Public Class frmMain
                     ' than those from SetRegexOptions.
                     item = Regex.Replace(item, RemoveWord, "")
                 End If
-                ' Patterns is filled from index 0 and must have room for every match. If it is too
-                ' short, the exception is logged and -1 is returned, with the earlier entries
-                ' already written. With myRegex "\d+" on "a1 b22", Patterns gets "1" and "22" and
-                ' the result is 2.
+                ' Patterns is filled from index 0 and grows when it is too short. With myRegex
+                ' "\d+" on "a1 b22", Patterns gets "1" and "22" and the result is 2.
+                If iCount > UBound(Patterns) Then ReDim Preserve Patterns(iCount)
                 Patterns(iCount) = item
                 iCount = iCount + 1
             Next
