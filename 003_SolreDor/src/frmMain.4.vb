@@ -781,9 +781,8 @@ Partial Public Class frmMain
                 ' match of it is removed from the hit.
                 If Not RemoveWord = "" Then strmatch = System.Text.RegularExpressions.Regex.Replace(strmatch, RemoveWord, "")
                 Dim bIsUnique As Boolean = False
-                ' Patterns must already be sized by the caller to hold every match, filled
-                ' from index 0. One match too many throws, is logged, and the function returns
-                ' -1 rather than a partial count.
+                ' Patterns is filled from index 0 and grows when it is too short.
+                If currHit > UBound(Patterns) Then ReDim Preserve Patterns(currHit)
                 Patterns(currHit) = strmatch
                 currHit += 1
             Next
