@@ -217,6 +217,39 @@ Public Class ComposerJobTests
                        End Sub)
     End Sub
 
+    ''' <summary>
+    ''' A searchable scan (a page-sized image under its text) that holds more SSNs than the search's 51 first
+    ''' slots: the pattern search lists every one.
+    ''' </summary>
+    <Fact>
+    Public Sub EverySSNOfAScannedPageWithMoreThanFiftyOneIsFound()
+        Dim dir As String = NewFolder(), file As String = Path.Combine(dir, "many-ssns.pdf"), scan As String = Path.Combine(dir, "scan.png")
+        Dim ssns = Enumerable.Range(10, 56).Select(Function(n) "123-45-67" & n.ToString).ToList
+        Using b As New Bitmap(850, 1100), g As Graphics = Graphics.FromImage(b)
+            b.SetResolution(100, 100)
+            g.Clear(Color.White)
+            b.Save(scan, Imaging.ImageFormat.Png)
+        End Using
+        Dim pdf As New GdPicture14.GdPicturePDF
+        pdf.NewPDF()
+        pdf.AddImageFromGdPictureImage(New GdPicture14.GdPictureImaging().CreateGdPictureImageFromFile(scan), False, True)
+        pdf.SetTextSize(12)
+        For row As Integer = 0 To 13
+            pdf.DrawText("Arial", 72, 740 - row * 20, String.Join("  ", ssns.Skip(row * 4).Take(4)))
+        Next
+        pdf.SaveToFile(file)
+        pdf.CloseDocument()
+        WithMainWindow(Sub(f)
+                           OpenFile(f, file)
+                           Dim combo = CType(Field(f, "comboRegex"), ComboBox)
+                           f.TabControlLeft.SelectedTab = CType(Field(f, "TabItemPrivacy"), DevComponents.DotNetBar.TabItem)
+                           combo.SelectedIndex = combo.FindStringExact("SSN")
+                           Field(f, "btnPatternSearch").PerformClick()
+                           Dim found = f.lstSearchResults.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList
+                           Assert.Equal(ssns, found.OrderBy(Function(s) s).ToList)
+                       End Sub)
+    End Sub
+
     ''' <summary>A PDF that LibreOffice writes from a DOCX of the given lines (a form feed starts a new page).</summary>
     Private Shared Function LibreOfficePdf(dir As String, ParamArray lines As String()) As String
         File.WriteAllLines(Path.Combine(dir, "record.txt"), lines)
