@@ -118,6 +118,36 @@ Public Class BatchJobTests
     End Sub
 
     ''' <summary>
+    ''' A profile clicked in the list after Start (single-profile mode) leaves the other checked profile
+    ''' collected under its own name: its file is recorded and released as that profile's.
+    ''' </summary>
+    <Fact>
+    Public Sub ProfileClickedWhileWatchingLeavesTheOtherProfilesFilesUnderTheirOwnName()
+        Dim id As String = Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim names As String() = {"Click" & id & "a", "Click" & id & "b"}
+        WorkerJobTests.MakePage(Path.Combine(Directory.CreateDirectory(Path.Combine(root, "a", "in")).FullName, "plain.png"), "", "Plain page")
+        Directory.CreateDirectory(Path.Combine(root, "b", "in"))
+        Isolated(names, Sub()
+                            For Each n As String In {"a", "b"}
+                                MakeProfile(names(If(n = "a", 0, 1)), New MiningDef With {.SourceFolder = Path.Combine(root, n, "in"), .DestinationFolder = Path.Combine(root, n, "out"),
+                                                                                         .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                            Next
+                            Using f As frmMain = OpenMainWindow()
+                                Dim watch As frmWatchFolder = WatchScreen(f)
+                                watch.btnStart.PerformClick()
+                                ' before the first round (6 s after the press) the user clicks the other profile
+                                watch.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Single(Function(n) n.Text = names(1)).PerformClick()
+                                Assert.True(WaitFor(Function() Statuses(names(0)) = "Completed"), Statuses(names(0)))
+                                Assert.Equal({"plain.pdf"}, Released(Path.Combine(root, "a", "out")))
+                                ' the round ends (single-profile mode stops the watch) before the watch is stopped
+                                Assert.True(WaitFor(Function() Not watch.CircularProgress1.Visible))
+                                watch.btnStart.PerformClick()
+                                Assert.Equal("stopped", watch.btnStart.Tag)
+                            End Using
+                        End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The manual batch runs the files of its folder under the profile of slot 0, which Start loads, into
     ''' its own destination folder (not the profile's), and ends with the button back and "Batch Complete".
     ''' </summary>
