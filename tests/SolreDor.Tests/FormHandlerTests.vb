@@ -124,6 +124,24 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>In the PDF save options, PDF/A clears encryption along with the restrictions, so the PDF/A save is not encrypted.</summary>
+    <Fact>
+    Public Sub PdfAInTheSaveOptionsClearsEncryptionWithTheRestrictions()
+        OnSta(Sub()
+                  Using dlg As New frmSave
+                      dlg.Show()
+                      dlg.chkDisableCopy.Checked = True
+                      dlg.chkDisablePrint.Checked = True
+                      Assert.True(dlg.chkEncrypt.Checked)
+                      dlg.chksaveToPDFA.Checked = True
+                      Assert.False(dlg.chkEncrypt.Checked)
+                      dlg.btnSave.PerformClick()
+                      Assert.True(PDFSettings.SaveToPDFA)
+                      Assert.False(PDFSettings.PDFEncrypt)
+                  End Using
+              End Sub)
+    End Sub
+
     ''' <summary>Documents held in Releasing go back to QC.</summary>
     <Fact>
     Public Sub ClearReleasesReturnsReleasingDocumentsToQC()
