@@ -169,7 +169,7 @@ Whoops:
 Whoops:
         newMember = Nothing
         If Err.Number = 457 Then
-            WriteLog("FileItems.Add", "Warning, the file " & filename & " has already been added")
+            WriteLog("FileItems.Add: Warning, the file " & filename & " has already been added")
         End If
         Err.Clear()
     End Function
