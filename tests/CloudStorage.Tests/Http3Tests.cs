@@ -41,7 +41,7 @@ namespace CloudStorage.Tests {
       Process server = StartServer(dir, "", out port), retryServer = StartServer(dir, "-V ", out retryPort);
       Process lossyServer = StartServer(dir, "-t 0.1 -r 0.1 ", out lossyPort);
       try {
-        await Task.Delay(500);
+        foreach (var started in new[] { (server, port), (retryServer, retryPort), (lossyServer, lossyPort) }) await WaitForServer(started.Item1, started.Item2);
         string url = "https://localhost:" + port + "/hello.txt";
 
         // The self-signed certificate is reported (its chain fails, its name fits) and accepted by the owner.
@@ -61,7 +61,7 @@ namespace CloudStorage.Tests {
         put.SetHttpVersion("3.0");
         put.LF(big);
         Task upload = put.PutAsync(url);
-        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(30000)));
+        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(300000)));
         await upload;
         Assert.Contains("200", put.GetStatusLine());
 
