@@ -419,8 +419,9 @@ Partial Public Class frmMain
                 Exit Sub
             End If
 
-            Dim emailForm As New frmEmail(GDcurrentPDF, ThumbPages2)
-            emailForm.ShowDialog()
+            Using emailForm As New frmEmail(GDcurrentPDF, ThumbPages2)
+                emailForm.ShowDialog()
+            End Using
         Catch ex As Exception
 
         End Try
