@@ -629,6 +629,7 @@ Partial Public Class frmMain
             If Not System.IO.Directory.Exists(tempPDFPath) Then System.IO.Directory.CreateDirectory(tempPDFPath)
 
         End If
+        CloudFileSelect.Dispose()
 
         sharepointFolder = System.IO.Path.Combine(System.IO.Path.GetTempPath, "SharePointDownloads\")
         DeleteDirectory(sharepointFolder)
@@ -655,6 +656,7 @@ Partial Public Class frmMain
                 DocumentChanged = False
             End If
         End If
+        CloudFileSelect.Dispose()
 
     End Sub
 
