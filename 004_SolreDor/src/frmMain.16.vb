@@ -154,13 +154,13 @@ Partial Public Class frmMain
                         ' 270 leaves the page as it is.
                         If intRot = 90 Then '3 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate270FlipNone)
-                            popupNotification("   Rotated page " & System.Windows.Forms.Keys.I.ToString & " 90 degrees")
+                            popupNotification("   Rotated page 1 90 degrees")
                         ElseIf intRot = 180 Then '6 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate180FlipNone)
-                            popupNotification("   Rotated page " & System.Windows.Forms.Keys.I.ToString & " 180 degrees")
+                            popupNotification("   Rotated page 1 180 degrees")
                         ElseIf intRot = 270 Then '9 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate90FlipNone)
-                            popupNotification("   Rotated Page " & System.Windows.Forms.Keys.I.ToString & " 270 degrees")
+                            popupNotification("   Rotated Page 1 270 degrees")
                         End If
                         _document.DiscardOcrResult()
                         _document.Close()
