@@ -420,13 +420,13 @@ Partial Public Class frmMain
                 ' stays 180.
                 If tmpOrientation = 90 Then
                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                    popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                    popupNotification("   Rotated page " & intCurrentPage.ToString & " 90 degrees")
                 ElseIf tmpOrientation = 180 Then
                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                    popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                    popupNotification("   Rotated page " & intCurrentPage.ToString & " 180 degrees")
                 ElseIf tmpOrientation = 270 Then
                     _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                    popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                    popupNotification("   Rotated Page " & intCurrentPage.ToString & " 270 degrees")
                 End If
             End If
             LoadOCRZones(ModuleStartUp.MiningProps, intCurrentPage)
@@ -524,13 +524,13 @@ Partial Public Class frmMain
 
                     If tmpOrientation = 90 Then
                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
-                        popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                        popupNotification("   Rotated page " & intCurrentPage.ToString & " 90 degrees")
                     ElseIf tmpOrientation = 180 Then
                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
-                        popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                        popupNotification("   Rotated page " & intCurrentPage.ToString & " 180 degrees")
                     ElseIf tmpOrientation = 270 Then
                         _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
-                        popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                        popupNotification("   Rotated Page " & intCurrentPage.ToString & " 270 degrees")
                     End If
                 End If
                 LoadOCRZones(ModuleStartUp.MiningProps, intCurrentPage)
