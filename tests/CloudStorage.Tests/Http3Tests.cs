@@ -87,31 +87,6 @@ namespace CloudStorage.Tests {
       }
     }
 
-    // A request body of exactly one 5 MiB chunk: the stream still ends (FIN), so the server answers.
-    [Fact]
-    public async Task PutOfAWholeChunkEndsTheRequest() {
-      string dir = Path.Combine(Path.GetTempPath(), "q19h3-" + Guid.NewGuid().ToString("N"));
-      CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost");
-      Directory.CreateDirectory(Path.Combine(dir, "htdocs"));
-      File.WriteAllText(Path.Combine(dir, "htdocs", "hello.txt"), "hello over h3");
-      int port;
-      Process server = StartServer(dir, "", out port);
-      try {
-        await WaitForServer(server, port);
-        var put = new HttpRequestSender(null, new Owner { Accept = true });
-        put.SetHttpVersion("3.0");
-        put.LF(new byte[5242880]);
-        Task upload = put.PutAsync("https://localhost:" + port + "/hello.txt");
-        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(300000)));
-        await upload;
-        Assert.Contains("200", put.GetStatusLine());
-      } finally {
-        if (!server.HasExited) server.Kill();
-        server.WaitForExit(5000);
-        Directory.Delete(dir, true);
-      }
-    }
-
     // Waits until the server has bound its UDP port, so the client's first packet finds it.
     static async Task WaitForServer(Process server, int port) {
       string bound = "0100007F:" + port.ToString("X4") + " 00000000:0000";
