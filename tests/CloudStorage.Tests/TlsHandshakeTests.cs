@@ -56,23 +56,29 @@ namespace CloudStorage.Tests {
       return sink;
     }
 
-    [Fact]
-    public async Task HandshakeWithOpensslServer() {
-      string dir = Path.Combine(Path.GetTempPath(), "c18tls-" + Guid.NewGuid().ToString("N"));
+    // An openssl TLS 1.2 server with a fresh certificate for localhost, echoing lines reversed; returns once it accepts.
+    static Process StartServer(string dir, string cipher, out int port) {
       CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost,IP:127.0.0.1");
       var listener = new TcpListener(IPAddress.Loopback, 0);
       listener.Start();
-      int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+      port = ((IPEndPoint)listener.LocalEndpoint).Port;
       listener.Stop();
-      var server = Process.Start(new ProcessStartInfo("openssl", "s_server -accept 127.0.0.1:" + port + " -cert cert.pem -key key.pem -tls1_2 -cipher ECDHE-RSA-AES128-GCM-SHA256 -rev -quiet") {
+      var server = Process.Start(new ProcessStartInfo("openssl", "s_server -accept 127.0.0.1:" + port + " -cert cert.pem -key key.pem -tls1_2 -cipher " + cipher + " -rev -quiet") {
         WorkingDirectory = dir, UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true });
-      try {
-        server.OutputDataReceived += (s, e) => { };
-        server.ErrorDataReceived += (s, e) => { };
-        server.BeginOutputReadLine();
-        server.BeginErrorReadLine();
-        for (int i = 0; i < 50; i++) { try { using (var probe = new TcpClient()) { probe.Connect(IPAddress.Loopback, port); break; } } catch (SocketException) { Thread.Sleep(100); } }
+      server.OutputDataReceived += (s, e) => { };
+      server.ErrorDataReceived += (s, e) => { };
+      server.BeginOutputReadLine();
+      server.BeginErrorReadLine();
+      for (int i = 0; i < 50; i++) { try { using (var probe = new TcpClient()) { probe.Connect(IPAddress.Loopback, port); break; } } catch (SocketException) { Thread.Sleep(100); } }
+      return server;
+    }
 
+    [Fact]
+    public async Task HandshakeWithOpensslServer() {
+      string dir = Path.Combine(Path.GetTempPath(), "c18tls-" + Guid.NewGuid().ToString("N"));
+      int port;
+      Process server = StartServer(dir, "ECDHE-RSA-AES128-GCM-SHA256", out port);
+      try {
         // Trusted certificate: the handshake completes, a line goes out and the server's reply comes back.
         SocketSink trusted = await Connect(port, File.ReadAllText(Path.Combine(dir, "cert.pem")));
         Assert.True(trusted.Handshake.Task.Status == TaskStatus.RanToCompletion, trusted.Handshake.Task.Exception?.ToString());
@@ -99,20 +105,9 @@ namespace CloudStorage.Tests {
     [Fact]
     public async Task HandshakeWithDheParametersSignedWithSha384() {
       string dir = Path.Combine(Path.GetTempPath(), "c18tls-" + Guid.NewGuid().ToString("N"));
-      CertificateTests.MakeCertificate(dir, "localhost", "DNS:localhost,IP:127.0.0.1");
-      var listener = new TcpListener(IPAddress.Loopback, 0);
-      listener.Start();
-      int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-      listener.Stop();
-      var server = Process.Start(new ProcessStartInfo("openssl", "s_server -accept 127.0.0.1:" + port + " -cert cert.pem -key key.pem -tls1_2 -cipher DHE-RSA-AES128-GCM-SHA256 -sigalgs RSA+SHA384 -rev -quiet") {
-        WorkingDirectory = dir, UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true, RedirectStandardError = true });
+      int port;
+      Process server = StartServer(dir, "DHE-RSA-AES128-GCM-SHA256 -sigalgs RSA+SHA384", out port);
       try {
-        server.OutputDataReceived += (s, e) => { };
-        server.ErrorDataReceived += (s, e) => { };
-        server.BeginOutputReadLine();
-        server.BeginErrorReadLine();
-        for (int i = 0; i < 50; i++) { try { using (var probe = new TcpClient()) { probe.Connect(IPAddress.Loopback, port); break; } } catch (SocketException) { Thread.Sleep(100); } }
-
         SocketSink sink = await Connect(port, File.ReadAllText(Path.Combine(dir, "cert.pem")));
         Assert.True(sink.Handshake.Task.Status == TaskStatus.RanToCompletion, sink.Handshake.Task.Exception?.ToString());
         Assert.Equal("slt olleh\n", sink.Text());
