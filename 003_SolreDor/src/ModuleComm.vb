@@ -195,7 +195,7 @@ Module ModuleComm
                 End If
                 Dim LogPath As String = LogDir & "\" & LogFile
                 Dim writer As TextWriter = New StreamWriter(LogPath, True)
-                strText = Format(Now, "hh:mm:ss") & ": " & strText
+                strText = Format(Now, "HH:mm:ss") & ": " & strText
                 writer.WriteLine(strText)
                 writer.Close()
             End If
@@ -415,6 +415,7 @@ Module ModuleComm
 
             Return True
         Catch ex As Exception
+            WriteLog("SavetoRestURL: Upload failed: " & ex.Message)
             Return False
         End Try
 
@@ -442,8 +443,10 @@ Module ModuleComm
             WriteLog("AppendFile", 3)
 
             Dim status As GdPictureStatus = _gdPicturePDF.Merge2Documents(OutName, InName, OutName)
+            _gdPicturePDF.Dispose()
             If status <> GdPictureStatus.OK Then
                 'failure is signed by return code, not exception
+                WriteLog("AppendFile: Merge failed with status " & status.ToString())
             End If
         Catch ex As Exception
             If Not File.Exists(OutName) Then

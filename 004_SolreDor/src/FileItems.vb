@@ -107,7 +107,7 @@ Class FileItems
         Get
             '----Make this safe so that it doesn't crash
             On Error GoTo Whoops
-            If IndexKey = "" Then
+            If CStr(IndexKey) = "" Then
                 Item = Nothing
                 Exit Property
             End If
@@ -169,7 +169,7 @@ Whoops:
 Whoops:
         newMember = Nothing
         If Err.Number = 457 Then
-            WriteLog("FileItems.Add", "Warning, the file " & filename & " has already been added")
+            WriteLog("FileItems.Add: Warning, the file " & filename & " has already been added")
         End If
         Err.Clear()
     End Function

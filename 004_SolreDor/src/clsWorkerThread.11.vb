@@ -308,7 +308,7 @@ Partial Public Class clsWorkerThread
 
                         '*** Moved here from directly after Sort - The only reason..  Writing results to barcode variables... No Biggie...
                         If BarList(I).Length >= DocTypePropsArray(_ThreadId).MinLength And
-                                    BarList(I).Length <= DocTypePropsArray(_ThreadId).MaxLength And
+                                    (DocTypePropsArray(_ThreadId).MaxLength = 0 Or BarList(I).Length <= DocTypePropsArray(_ThreadId).MaxLength) And
                                     barConfidence(I) >= DocTypePropsArray(_ThreadId).Confidencethreshold Then
                             If DocTypePropsArray(_ThreadId).SplitIfContains = True And Not IsNothing(DocTypePropsArray(_ThreadId).SplitOnCOntainingString) Then
                                 ' Here the whole term, including any "|", must appear in the
@@ -404,10 +404,6 @@ Partial Public Class clsWorkerThread
 
             If strFileExtension = ".tif" Or strFileExtension = ".tiff" Or strFileExtension = ".jpg" Or strFileExtension = ".jpeg" Then
                 GDImaging.ReleaseGdPictureImage(m_CurrentImage)
-
-                ' Frees every GdPicture image held by the process, not only m_CurrentImage, before
-                ' the new image is loaded.
-                GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
 
                 m_CurrentImage = 0
                 WriteThreadLog("   mesGetPageCount: Created GDHandle " & m_CurrentImage.ToString, 2)
@@ -613,6 +609,7 @@ Partial Public Class clsWorkerThread
             If outPDF0.ClonePage(inPDF, inPage) <> GdPictureStatus.OK Then
                 ' Shows a modal box and stops the search with 0 hits.
                 MsgBox("Error loading redaction page")
+                outPDF0.CloseDocument()
                 Return 0
             End If
             If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
@@ -620,6 +617,7 @@ Partial Public Class clsWorkerThread
                 ' One retry after _sleepWait milliseconds. A second failure returns 0.
                 Threading.Thread.Sleep(_sleepWait)
                 If outPDF0.SaveToFile(tmpPage) <> GdPictureStatus.OK Then
+                    outPDF0.CloseDocument()
                     Return 0
                 End If
             End If
@@ -692,6 +690,8 @@ CHRDLG:
                 outPDF0.CloseDocument()
                 Return fcount
             Catch ex As Exception
+                outPDF0.CloseDocument()
+                NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
 
@@ -726,7 +726,7 @@ CHRDLG:
                     TotalCount += GetRegexHits(PageSTring, intype, inpattern, MyListView, k)
                 Next
             Else
-                TotalCount = GetRegexHits(PageSTring, intype, inpattern, MyListView, 1)
+                TotalCount = GetRegexHits(PageSTring, intype, inpattern, MyListView, inPage)
             End If
             Return TotalCount
         Catch ex As Exception

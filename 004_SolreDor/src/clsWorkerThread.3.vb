@@ -157,15 +157,14 @@ Partial Public Class clsWorkerThread
             PageStat = mPDF.SaveToFile(outFile)
             bRes = gdd.ReleaseGdPictureImage(hImage)
             gdd.Dispose()
-            ' A non-zero save status is only reported. The function still returns True unless an
-            ' exception occurs.
+            ' A non-zero save status is reported, and the function then returns False.
             If PageStat <> GdPictureStatus.OK Then
                 NotifyError("gdSavetoPDF" & PageStat.ToString)
             End If
 
             mPDF.CloseDocument()
             mPDF.Dispose()
-            Return True
+            Return PageStat = GdPictureStatus.OK
         Catch ex As Exception
             Return False
         End Try
@@ -353,7 +352,7 @@ Partial Public Class clsWorkerThread
                         ' The length limits are inclusive. The trailing empty element from the
                         ' split above has length 0, so it is dropped and counted in minmaxReject
                         ' whenever MinLength is above 0.
-                        If Barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And Barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength Then
+                        If Barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or Barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) Then
                             newBarcodes &= Barcodes(i) & "|"
                             newConfidence &= Confidences(i) & "|"
                             newPositions &= BarcodePositions(i) & "|"
@@ -550,7 +549,7 @@ Partial Public Class clsWorkerThread
             inDoc.LastSteps &= "Rejected,"
             Return True
         Catch ex As Exception
-            dbAddException(strGUID, "ReleaseRejected", RejectFile, ex.Message)
+            dbAddException(strGUID, "ReleaseRejected", "RejectFile", ex.Message)
             ' Exceptions are logged and the function returns False. Any copies already made stay
             ' in place.
             RejectFile = False
@@ -573,12 +572,11 @@ Partial Public Class clsWorkerThread
         Try
             Using gpdc As New GdPictureDocumentConverter()
                 Dim status As GdPictureStatus = gpdc.LoadFromFile(inFile, DocumentFormat.DocumentFormatDOCX)
-                ' Only the load status is checked. A successful load returns True whatever
-                ' SaveAsPDF does, and Using disposes the converter on every return path.
+                ' True needs both the load and SaveAsPDF to report OK. Using disposes the
+                ' converter on every return path.
                 If (status = GdPictureStatus.OK) Then
                     'Save the document in PDF 
-                    gpdc.SaveAsPDF(outpdf)
-                    Return True
+                    Return gpdc.SaveAsPDF(outpdf) = GdPictureStatus.OK
                 End If
                 Return False
             End Using
@@ -587,11 +585,13 @@ Partial Public Class clsWorkerThread
         End Try
     End Function
     Public Function ConvertImage2PDF(ByVal inImage As String, OutPDF As String, ByRef outPageCount As Integer) As Boolean
+        Dim gdD As GdPicture14.GdPictureImaging = New GdPictureImaging
+        Dim imageID As Integer
         Try
 
             Dim PageCount As Integer
-            Dim gdD As GdPicture14.GdPictureImaging = New GdPictureImaging
-            Dim imageID As Integer = gdD.CreateGdPictureImageFromFile(inImage)
+            Dim gdStat As GdPictureStatus
+            imageID = gdD.CreateGdPictureImageFromFile(inImage)
             PageCount = gdD.GetPageCount(imageID)
             ' The page count is returned before conversion, so the caller receives it even when
             ' conversion fails.
@@ -601,13 +601,13 @@ Partial Public Class clsWorkerThread
             ' Multi-page input goes through the multipage TIFF call. Single-page input is saved
             ' directly.
             If PageCount > 1 Then
-                gdD.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdD.PdfCreateFromMultipageTIFF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             Else
-                gdD.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdD.SaveAsPDF(imageID, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             End If
 
             gdD.ReleaseGdPictureImage(imageID)
-            If gdD.GetStat() = GdPictureStatus.OK Then
+            If gdStat = GdPictureStatus.OK Then
                 Return True
             Else
                 Return False
@@ -616,7 +616,10 @@ Partial Public Class clsWorkerThread
 
         Catch ex As Exception
             NotifyError("ConvertImage2PDF" & ex.ToString)
+            If imageID <> 0 Then gdD.ReleaseGdPictureImage(imageID)
             Return False
+        Finally
+            gdD.Dispose()
         End Try
 
     End Function

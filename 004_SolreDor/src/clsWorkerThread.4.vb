@@ -86,7 +86,7 @@ Partial Public Class clsWorkerThread
                             ' With image extraction on, the page's first image is used as it is.
                             ' Otherwise the page is rendered at the session DPI.
                             If _extractimages Then
-                                If oGdPDF.GetEmbeddedFileCount > 1 Then
+                                If oGdPDF.GetPageImageCount > 1 Then
                                     NotifyStatus("Warning: More than 1 image found on page " & thisPage.ToString)
                                 End If
                                 object_PDFImage = oGdPDF.ExtractPageImage(1)
@@ -178,6 +178,7 @@ Partial Public Class clsWorkerThread
                                 If blackCount <= 0 Then
                                     blackCount = 1
                                 End If
+                                If whiteCount <= 0 Then whiteCount = 1
 
                                 ' The blank ratio is (white - black) / white. For example, 950,000
                                 ' white and 50,000 black pixels give 0.947. A page with no black
@@ -272,6 +273,8 @@ BailOut:
         Catch ex As Exception
             NotifyError("ConvertPDF2TIF" & ex.ToString)
             strException = ex.ToString
+        Finally
+            If gdPicture IsNot Nothing Then gdPicture.Dispose()
         End Try
         Return 0
     End Function
@@ -390,6 +393,7 @@ BailOut:
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             BlankRatio = (whiteCount - blackCount) / whiteCount
 
                             threadPages(thisPage).BlankRatio = BlankRatio
@@ -430,12 +434,12 @@ BailOut:
 
                     gdPicture.ReleaseGdPictureImage(thisDoc)
 
-                    inDocItem.ImageFile = newImageFilePath
-
                     If imageCounter <> pageCount Then
                         NotifyError("   ***Error: PDF Rendering page count " & imageCounter.ToString & " does not match inbound page count " & pageCount.ToString)
                         newImageFilePath = ""
                     End If
+
+                    inDocItem.ImageFile = newImageFilePath
                 Else
                     NotifyStatus("   Can't open TIF file: " & filetoProcess & vbCrLf & " " & gdPicture.GetStat().ToString)
 
@@ -456,6 +460,8 @@ BailOut:
         Catch ex As Exception
             NotifyError("EnhanceTIF" & ex.ToString)
             strException = ex.ToString
+        Finally
+            If gdPicture IsNot Nothing Then gdPicture.Dispose()
         End Try
         Return 0
     End Function
@@ -712,11 +718,10 @@ BailOut:
                                         ErrorName = "No barcodes found on page " & newMatchcount.ToString & " when expected every " & matchcount.ToString & " pages."
                                     End If
 
-                                    ErrorName = "No barcode on page " & newMatchcount.ToString & " when expecting every " & matchcount.ToString & " pages."
                                     RejectFile(inDocument, localpath, rejectFilename, ErrorName)
                                     NotifyStatus("   " & ErrorName)
                                 End If
-                            ElseIf lastpagebarcodes.ToLower.StartsWith("nobarcodes") Then
+                            ElseIf lastpagebarcodes IsNot Nothing AndAlso lastpagebarcodes.ToLower.StartsWith("nobarcodes") Then
                                 ErrorName = "No barcode found on first page "
 
 

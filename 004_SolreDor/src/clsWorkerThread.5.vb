@@ -85,7 +85,7 @@ Partial Public Class clsWorkerThread
                 End If
 
                 BarcodeCount = 0
-                BarcodeCount = outpagestring.Split("|").Length
+                BarcodeCount = outBarcodeString.Split("|").Length
                 ' This check only runs when i is 1, which happens only when no separator page is
                 ' removed.
                 If i = 1 And BarcodeCount < DocTypePropsArray(_ThreadId).ExpectedBarcodeCount Then
@@ -173,14 +173,14 @@ Partial Public Class clsWorkerThread
                 Return False
             End If
             'Open and Parse multi page file
-            sdoc.SetAuthor(CurrentUser.UserName)
-            sdoc.SetTitle(outPDFName)
-            sdoc.SetProducer("LanmeRix LLC")
             If PDFSettings.SaveToPDFA Then
                 sdoc.NewPDF(PdfConformance.PDF_A_1a)
             Else
                 sdoc.NewPDF()
             End If
+            sdoc.SetAuthor(CurrentUser.UserName)
+            sdoc.SetTitle(outPDFName)
+            sdoc.SetProducer("LanmeRix LLC")
 
             loadedfile.LoadFromFile(inThreadDoc.PDFFile, False)
             Dim page As Integer
@@ -354,7 +354,7 @@ Partial Public Class clsWorkerThread
                     If IRSession.RejectToSource Then
                         ImageSourceURL = MiningProps(_ThreadId).SourceFolder & "\" & Path.GetFileNameWithoutExtension(tmpfilename) & Path.GetExtension(tmpfilename) & ".rejected"
                     End If
-                    ModDB.DBAddDocumentProcessed(ImageSourceURL, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, outOCR, inThreadDoc.GUIID, endpage - startpage, "", "PDFImage", "Split And Saved", "qc")
+                    ModDB.DBAddDocumentProcessed(ImageSourceURL, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, outOCR, inThreadDoc.GUIID, (endpage - startpage) + 1, "", "PDFImage", "Split And Saved", "qc")
 
                     If MiningProps(_ThreadId).TextMining Then
                         ModDB.dbUpdateDocumentOCRMining(outOCR, threadPages(startpage).RegexResults, threadPages(startpage).Confidence, MiningProps(_ThreadId).FileRenameString, "")

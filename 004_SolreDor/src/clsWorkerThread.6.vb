@@ -59,6 +59,7 @@ Partial Public Class clsWorkerThread
 
                     If (Not Directory.Exists(qrFolder)) Then
                         dbUpdateDocumentStatus(taskID, "Rejected", "The Destination directory does not exist.", 0)
+                        Return False
                     End If
                     folderStr = folderStr.Replace("%qrfolder", qrFolder)
                     If folderStr.ToLower.Contains("%barpath") Then
@@ -96,9 +97,12 @@ Partial Public Class clsWorkerThread
 
             '//Check to see if the file is being accessed by another process.
             If ThreadFileInUse(infile) Then
+                Thread.Sleep(500)
                 If ThreadFileInUse(infile) Then
                     mvarExceptionCount += 1
                     ModDB.DBAddException(taskID, "FileInUse", "Open File", "File Is In use by another process")
+                    dbUpdateDocumentStatus(taskID, "Rejected", "File Is In use by another process", 0)
+                    Return False
                 Else
                     MoveFile(infile, outDestPath)
                 End If
@@ -276,7 +280,7 @@ Partial Public Class clsWorkerThread
                 inTextMined = Path.GetFileName(outpath) & "|" & inTextMined
                 If inBarcodes <> "" Then inTextMined &= inBarcodes
 
-                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader Then
+                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader And m_sw.BaseStream.Length = 0 Then
                     m_sw.WriteLine(strHeader)
                 End If
 
@@ -301,17 +305,25 @@ Partial Public Class clsWorkerThread
                 End If
                 Dim strXMLRecord As String
                 Dim j As Integer
-                Dim t As StreamWriter = File.CreateText(MYXML)
-                t.WriteLine("<?xml version=""1.0"" ?>")
-                t.WriteLine("<Index>")
+                Dim priorXML As String = ""
+                If DocTypePropsArray(_ThreadId).SaveCSVFrequency <> 0 AndAlso File.Exists(MYXML) Then
+                    priorXML = File.ReadAllText(MYXML).Replace("</Index>", "").TrimEnd()
+                End If
+                Using t As StreamWriter = File.CreateText(MYXML)
+                If priorXML = "" Then
+                    t.WriteLine("<?xml version=""1.0"" ?>")
+                    t.WriteLine("<Index>")
+                Else
+                    t.WriteLine(priorXML)
+                End If
                 Dim cnt As Integer = 0
-                For j = 1 To intFields - 1
+                For j = 0 To intFields - 1
                     strXMLRecord = "<index" & cnt + 1
 
 
                     If j < arrHeaders.Length AndAlso Not IsNothing(arrHeaders(j)) Then
                         If arrHeaders(j).ToLower() = "filepath" Then arrTextMined(j) = outpath
-                        strXMLRecord &= " name=""" & arrHeaders(j) & """>" & arrTextMined(j)
+                        strXMLRecord &= " name=""" & System.Security.SecurityElement.Escape(arrHeaders(j)) & """>" & System.Security.SecurityElement.Escape(arrTextMined(j))
                         strXMLRecord &= "</index" & (cnt + 1).ToString & ">"
                         t.WriteLine(strXMLRecord)
                         cnt += 1
@@ -320,11 +332,12 @@ Partial Public Class clsWorkerThread
 
                 t.WriteLine("</Index>")
                 t.Close()
+                End Using
             End If
 
 
         Catch ex As Exception
-
+            NotifyError("    Index data export failed: " & ex.Message)
         End Try
     End Sub
 

@@ -119,6 +119,7 @@ Partial Public Class clsWorkerThread
     ''' Boolean.
     ''' </summary>
     Private Function StoreOCRZoneFiles(ByVal inFile As String, ByVal pagecount As Integer, ByRef inFields() As structTextMining) As String
+        Dim srcLoaded, zoneLoaded As Boolean
         Try
             Dim zoneTop As Single
             Dim zoneLeft As Single
@@ -150,6 +151,7 @@ Partial Public Class clsWorkerThread
             zoneLeftAnchor = ModuleStartUp.MiningPropsArray(_ThreadId).AnchorLeft
             zoneTopAnchor = ModuleStartUp.MiningPropsArray(_ThreadId).AnchorTop
             ThreadImage(_ThreadId) = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(inFile)
+            srcLoaded = True
             For fieldinstance = 1 To 5
                 zonestring = inFields(fieldinstance).zoneLocation
                 If zonestring.Length() > 0 Then
@@ -166,6 +168,7 @@ Partial Public Class clsWorkerThread
                         NotifyError("   Warning, OCR zone location is out of the pages boundary: Page" & intPage.ToString + ":" + System.IO.Path.GetFileName(inFile))
                     End If
                     ImageID(_ThreadId) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ThreadImage(_ThreadId), zoneLeft, zoneTop, zoneWidth, zoneHeight)
+                    zoneLoaded = True
 
                     ' Example: thread 2, page 1, field 3 gives Thread2\Page1Zone3.tif under
                     ' the temp path. The Thread folder must already exist, and a later run
@@ -176,20 +179,25 @@ Partial Public Class clsWorkerThread
                     ' page is released once after the loop.
                     _gdPictureImaging(_ThreadId).TiffCloseMultiPageFile(ImageID(_ThreadId))
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+                    zoneLoaded = False
                 End If
             Next
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
+            srcLoaded = False
 
             Return True
         Catch ex As Exception
             Dim errMessage As New System.Diagnostics.StackTrace(ex, True)
             ' The frame's line number is 0 when no symbol file is present.
             NotifyError("   StoreOCRZoneFiles:" + errMessage.GetFrame(0).GetFileLineNumber().ToString() + ex.Message)
+            If zoneLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+            If srcLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
             Return False
         End Try
 
     End Function
     Private Function ReadPDFTextMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As structTextMining, ByRef strOCRConfidence As String) As Boolean
+        Dim gdPicturePDF As New GdPicture14.GdPicturePDF()
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
 
@@ -220,7 +228,6 @@ Partial Public Class clsWorkerThread
             Dim nMatchcount As Integer
             Dim nPage As Integer
             Dim nFieldNum As Integer
-            Dim gdPicturePDF As New GdPicture14.GdPicturePDF()
             Dim whitelist As String
             whitelist = ""
             If _OCRisNumeric = True Then
@@ -260,8 +267,8 @@ Partial Public Class clsWorkerThread
                 threadPages(pageCnt).LanmeRixOCR = ""
                 threadPages(pageCnt).OCRText = ""
                 gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint) 'Set the "MeasurementUnit" to point.
-                ' Both ratios are read while the unit is Point, before the zone loop switches
-                ' it. Example: a 612-point-wide page rendered 1700 pixels wide gives 0.36, so
+                ' Both ratios are read while the unit is Point, as the zone areas below are.
+                ' Example: a 612-point-wide page rendered 1700 pixels wide gives 0.36, so
                 ' a zone left of 500 pixels maps to 180 points.
                 scaleX = gdPicturePDF.GetPageWidth() / GDImaging.GetWidth(PDFImageID) 'Calculate the ratio between the image dpi and Point unit : ex 96dpi (X axe) -> 72Point = 1.3
                 scaleY = gdPicturePDF.GetPageHeight() / GDImaging.GetHeight(PDFImageID)
@@ -283,7 +290,7 @@ Partial Public Class clsWorkerThread
                         scaleTop = nZoneTop * scaleY 'Calculate the Top Point.
                         scaleWidth = zoneWidth(_ThreadId) * scaleX 'Calculate the Width Point.
                         scaleHeight = zoneHeight(_ThreadId) * scaleY 'Calculate the Height Point.
-                        gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitUndefined)
+                        gdPicturePDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint)
                         If gdPicturePDF.GetPageTextArea(scaleLeft, scaleTop, scaleWidth, scaleHeight).Length > 0 Then
                             strOCRConfidence = strOCRConfidence & "100|"
                         Else
@@ -293,12 +300,15 @@ Partial Public Class clsWorkerThread
                 Next
                 NotifyStatus("   Page " & pageCnt.ToString & ":" & threadPages(pageCnt).RegexResults + ",(" + threadPages(pageCnt).Confidence + ")")
             Next
+            GDImaging.ReleaseGdPictureImage(PDFImageID)
             gdPicturePDF.CloseDocument()
             gdPicturePDF.Dispose()
             Return True
         Catch ex As Exception
             Dim exStackTrace As New System.Diagnostics.StackTrace(ex, True)
             NotifyError("   ReadPDFTextMiningZones:" + exStackTrace.GetFrame(0).GetFileLineNumber().ToString + ex.Message)
+            gdPicturePDF.CloseDocument()
+            gdPicturePDF.Dispose()
             Return False
         End Try
     End Function

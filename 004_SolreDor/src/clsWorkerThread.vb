@@ -297,19 +297,20 @@ Partial Public Class clsWorkerThread
             End If
             Return FileCount
         Catch ex As Exception
+            WriteThreadLog("CollectFiles: " & Path.Combine(inpath, relpath) & " - " & ex.Message, 1)
             Return 0
         End Try
     End Function
 
     ''' <summary>
     ''' Builds items from Pending TwainDirect rows joined to Results, and returns the number added.
-    ''' It returns 0 when there is no table, no rows, or any exception.
+    ''' It returns 0 when there is no table or no rows; an exception logs and returns the count so far.
     ''' </summary>
     Public Shared Function CollectDITCFiles() As Integer
+        Dim FileCount As Integer = 0
         Try
             Dim curFile As clsWorkerThread.BatchItems
             curFile = Nothing
-            Dim FileCount As Integer = 0
 
             Dim DSET As New DataSet
             Dim row As DataRow
@@ -492,7 +493,8 @@ Partial Public Class clsWorkerThread
             Next
             Return FileCount
         Catch ex As Exception
-            Return 0
+            WriteThreadLog("CollectDITCFiles: " & ex.Message, 1)
+            Return FileCount
         End Try
     End Function
 
@@ -552,7 +554,7 @@ Partial Public Class clsWorkerThread
                 End If
 
             Next
-            Return i
+            Return FileCount
         Catch ex As Exception
             Return 0
         End Try

@@ -19,7 +19,7 @@ Partial Public Class frmMain
     ''' Loads a sample file and prepares it for profile setup. Images are enhanced page by page and
     ''' page 1 is cloned for display. For PDFs, page 1 is rendered. The page is then optionally
     ''' auto-rotated, copied to the before viewer, and checked for barcodes and OCR zones. Any
-    ''' exception ends the method silently.
+    ''' exception resets the cursor and is shown.
     ''' </summary>
     Private Sub btnDocTypeBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnBrowseForSample.Click
         Try
@@ -114,6 +114,7 @@ Partial Public Class frmMain
 
                             Me.Cursor = Cursors.WaitCursor
                             _gdPictureImaging.SelectPage(mvarrenderpage, 1)
+                            _gdPictureImaging.ReleaseGdPictureImage(mvarrenderpage)
                             mvarrenderpage = _gdPictureImaging.CreateClonedGdPictureImage(CurrentDoc.GDImageID)
 
                         Case ".PDF"
@@ -153,13 +154,13 @@ Partial Public Class frmMain
                         ' 270 leaves the page as it is.
                         If intRot = 90 Then '3 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate270FlipNone)
-                            popupNotification("   Rotated page " & System.Windows.Forms.Keys.I.ToString & " 90 degrees")
+                            popupNotification("   Rotated page 1 90 degrees")
                         ElseIf intRot = 180 Then '6 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate180FlipNone)
-                            popupNotification("   Rotated page " & System.Windows.Forms.Keys.I.ToString & " 180 degrees")
+                            popupNotification("   Rotated page 1 180 degrees")
                         ElseIf intRot = 270 Then '9 o'clock to 12 o'clock
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate90FlipNone)
-                            popupNotification("   Rotated Page " & System.Windows.Forms.Keys.I.ToString & " 270 degrees")
+                            popupNotification("   Rotated Page 1 270 degrees")
                         End If
                         _document.DiscardOcrResult()
                         _document.Close()
@@ -232,6 +233,8 @@ Partial Public Class frmMain
                 Me.Cursor = Cursors.Default
             End Using
         Catch ex As Exception
+            Me.Cursor = Cursors.Default
+            popupWarning(ex.Message)
         End Try
 
     End Sub

@@ -176,7 +176,7 @@ Module ModuleComm
             End If
 
             Dim objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
-            strText = Format(Now, "hh:mm:ss") & ": " & strText
+            strText = Format(Now, "HH:mm:ss") & ": " & strText
             objWriter.WriteLine(strText)
             objWriter.Close()
 
@@ -381,6 +381,7 @@ Module ModuleComm
             End Using
 
         Catch ex As Exception
+            WriteLog("SavetoRestURL: Upload failed: " & ex.Message)
             Return False
         End Try
 
@@ -404,9 +405,13 @@ Module ModuleComm
 
     Public Sub AppendFile(ByVal InName As String, ByVal OutName As String)
         Try
-            Dim pdf As New GdPicture14.GdPicturePDF
-            WriteLog("AppendFile", 3)
-            pdf.Merge2Documents(OutName, InName, OutName)
+            Using pdf As New GdPicture14.GdPicturePDF
+                WriteLog("AppendFile", 3)
+                Dim status As GdPicture14.GdPictureStatus = pdf.Merge2Documents(OutName, InName, OutName)
+                If status <> GdPicture14.GdPictureStatus.OK Then
+                    WriteLog("AppendFile: Merge failed with status " & status.ToString())
+                End If
+            End Using
         Catch ex As Exception
             If Not System.IO.File.Exists(OutName) Then
                 System.IO.File.Move(InName, InName + ".rejected")

@@ -16,9 +16,6 @@ Partial Public Class clsWorkerThread
                 Or ext = ".jpg" Or ext = ".jpeg" Then
                 'reset image
                 GDImaging.ReleaseGdPictureImage(m_CurrentImage)
-                ' This releases every GdPicture image, not only m_CurrentImage, so no other image
-                ' ID may be used after this call.
-                GdPicture14.GdPictureDocumentUtilities.ReleaseAllGdPictureImages()
                 ' Cleared before loading so that a throwing load never leaves a released ID in
                 ' m_CurrentImage.
                 m_CurrentImage = 0
@@ -183,6 +180,7 @@ Partial Public Class clsWorkerThread
             ' A non-zero GdPicture status means failure.
             If ModPDf.ClonePage(inPDF, inPage) Then
                 MsgBox("Error loading redaction page")
+                ModPDf.CloseDocument()
                 Return 0
             End If
             If ModPDf.SaveToFile(ClonedFileName) Then
@@ -190,6 +188,7 @@ Partial Public Class clsWorkerThread
                 ' One retry after _sleepWait milliseconds, then the page is given up with 0.
                 Threading.Thread.Sleep(_sleepWait)
                 If ModPDf.SaveToFile(ClonedFileName) Then
+                    ModPDf.CloseDocument()
                     Return 0
                 End If
             End If
@@ -241,7 +240,8 @@ Partial Public Class clsWorkerThread
                 ModPDf.CloseDocument()
                 Return matches
             Catch ex As Exception
-                ' An invalid inExpression ends here and yields 0 with no error notice.
+                ModPDf.CloseDocument()
+                NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
         Catch ex As Exception
@@ -272,7 +272,7 @@ Partial Public Class clsWorkerThread
                     Resultcount = Resultcount + GetRegexHits(pagetext, intype, inpattern, MyListView, ipage)
                 Next
             Else
-                Resultcount = GetRegexHits(pagetext, intype, inpattern, MyListView, 1)
+                Resultcount = GetRegexHits(pagetext, intype, inpattern, MyListView, inPage)
             End If
             Return Resultcount
         Catch ex As Exception
@@ -294,7 +294,7 @@ Partial Public Class clsWorkerThread
 
             Dim currentpatterntext As String
             currentpatterntext = inSearchtext
-            Dim reg As New System.Text.RegularExpressions.Regex(myRegex)
+            Dim reg As New System.Text.RegularExpressions.Regex(myRegex, Myoptions)
             Dim m As System.Text.RegularExpressions.Match = reg.Match(currentpatterntext)
             If m.Success Then
                 Console.WriteLine(m.Value)
@@ -368,6 +368,7 @@ Partial Public Class clsWorkerThread
             Dim newfilename As String = Path.GetDirectoryName(strLoadPath) & "\" & Path.GetFileNameWithoutExtension(strLoadPath) & "Replaced.pdf"
             readchildtext.Save(newfilename, New SautinSoft.Document.PdfSaveOptions())
         Catch ex As Exception
+            NotifyError("    replaceredactionpatterns: " & ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -395,7 +396,6 @@ Partial Public Class clsWorkerThread
                 inPDF.SetFillColor(datacolor)
                 ' Black and white masks apply the redaction at once, removing the covered content.
                 inPDF.AddRedactionRegion(leftCoordinate, topCoordinate, regionWidth, regionheight, 0, 0, 0)
-                inPDF.AddSquareAnnotation(leftCoordinate, topCoordinate, regionWidth * 0.8, regionheight * 0.8, "test", "test", 2, GdPicture14.PdfAnnotationBorderStyle.PdfAnnotationBorderStyleSolid, 0, 0, 10, 0, 0, 0)
                 inPDF.ApplyRedaction()
             ElseIf inMask.ToLower.Contains("white") Then
                 datacolor = System.Drawing.Color.White
@@ -412,6 +412,7 @@ Partial Public Class clsWorkerThread
                  regionWidth, regionheight, True, False)
             End If
         Catch ex As Exception
+            NotifyError("    PDFImageAddRedactRegion: " & ex.Message)
         End Try
     End Sub
 End Class

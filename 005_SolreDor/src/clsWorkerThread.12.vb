@@ -64,6 +64,7 @@ Partial Public Class clsWorkerThread
             End If
 
             i = frmOCR.res
+            frmOCR.Dispose()
 
             If i > &H70000000 Then
                 WriteThreadLog("Svr_SaveToFile" & i.ToString, 1)
@@ -115,6 +116,7 @@ Partial Public Class clsWorkerThread
             Return True
 
         Catch ex As Exception
+            NsOCR.Img_Unload(ImgObj)
             DBAddException("NicomOSR", "OCRProcessing", "InitializeNicomSoft", ex.Message)
             Return False
 
@@ -293,9 +295,8 @@ Partial Public Class clsWorkerThread
             ' "ocr" is appended directly.
             inGDPicture.OcrPages("*", 1, "eng", ModCCP.App_Path & "ocr", "", IRSession.RenderDPI)
             _SumTime = DateTime.Now - _StartTime
-            ' TimeSpan.Minutes is the 0-59 component, not the total. A run of 1 h 2 min 5 s
-            ' reports "2 minutes, 5 secs".
-            NotifyStatus("   OCRing completed in " & _SumTime.Minutes.ToString & " minutes, " & _SumTime.Seconds.ToString & " secs")
+            ' Whole minutes include the hours, so a run of 1 h 2 min 5 s reports "62 minutes, 5 secs".
+            NotifyStatus("   OCRing completed in " & Math.Floor(_SumTime.TotalMinutes).ToString & " minutes, " & _SumTime.Seconds.ToString & " secs")
 
             Return True
 
@@ -387,7 +388,7 @@ Partial Public Class clsWorkerThread
         'Resets the internal list of dictionaries (Keywords, Last names, First names, etc)
         _gdPictureOcr(_ThreadId).ResetSelectedDictionaries()
 
-        _gdPictureOcr(_ThreadId).AddLanguage(GdPicture14.OCRLanguage.English)
+        SetTessLanguages()
 
         'Gets or sets the global mode of the OCR engine.
         _gdPictureOcr(_ThreadId).OCRMode = GdPicture14.OCRMode.OCRModeReadSingleWord

@@ -84,7 +84,7 @@ Partial Public Class clsWorkerThread
 
 
             If InStr(outStr, "%utctime", CompareMethod.Text) > 0 Then
-                Timestr = Format(Now, "HH:mm:ss")
+                Timestr = Format(DateTime.UtcNow, "HH:mm:ss")
                 outStr = Replace(outStr, "%utctime", Timestr, 1, -1, CompareMethod.Text)
                 WildCardReplaced = WildCardReplaced + 1
             End If
@@ -139,10 +139,11 @@ Partial Public Class clsWorkerThread
 
             If Trim(inBarcode) <> "" Then
                 Dim tempBars() As String = Split(inBarcode, "|")
-                For j = 0 To UBound(tempBars, 1)
+                For j = 0 To Math.Min(UBound(tempBars, 1), UBound(Barcodes))
                     Barcodes(j) = tempBars(j)
                     If j >= 15 Then Exit For
                 Next
+                numBarcodes = (UBound(tempBars) + 1).ToString()
             End If
 
             If InStr(outStr, "%last", CompareMethod.Text) > 0 Then
@@ -157,14 +158,12 @@ Partial Public Class clsWorkerThread
             If Trim(inFields) <> "" Then
                 Dim temFields() As String = Split(inFields, "|")
 
-                For j = 0 To UBound(temFields, 1)
+                For j = 0 To Math.Min(UBound(temFields, 1), UBound(fields))
                     fields(j) = temFields(j)
                     If j >= 15 Then Exit For
                 Next
 
             End If
-
-            numBarcodes = (j + 1).ToString()
 
             outStr = Replace(outStr, "%NumBarcodes", numBarcodes, 1, -1, CompareMethod.Text)
 
@@ -290,13 +289,15 @@ Partial Public Class clsWorkerThread
     ''' connection with STARTTLS. Any failure returns False without logging.
     ''' </summary>
     Public Function sendGmail(ByVal sendfile As String, ByVal txtemailTo As String, ByVal txtemailSubject As String, ByVal txtbody As String) As Boolean
+        Dim message As System.Net.Mail.MailMessage = Nothing
+        Dim SmtpMail As SmtpClient = Nothing
         Try
 
 
-            Dim message As New System.Net.Mail.MailMessage
+            message = New System.Net.Mail.MailMessage
 
 
-            Dim SmtpMail As New SmtpClient("smtp.gmail.com")
+            SmtpMail = New SmtpClient("smtp.gmail.com")
 
             message.From = New MailAddress("info@sender.example")
             message.[To].Add(txtemailTo)
@@ -320,6 +321,9 @@ Partial Public Class clsWorkerThread
 
             Return False
 
+        Finally
+            If SmtpMail IsNot Nothing Then SmtpMail.Dispose()
+            If message IsNot Nothing Then message.Dispose()
         End Try
     End Function
 
@@ -329,10 +333,12 @@ Partial Public Class clsWorkerThread
     ''' "apikey".
     ''' </summary>
     Public Function SendgridMail(sendfile As String, blnEnableSSL As Boolean, sendto As String, subject As String, body As String, strEmailFrom As String, strCC As String) As Boolean
+        Dim msg As MailMessage = Nothing
+        Dim smtp As SmtpClient = Nothing
         Try
             Dim ProgramFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
 
-            Dim msg As New MailMessage()
+            msg = New MailMessage()
 
             If CurrentUser.EmailAddress = "" Then
                 strEmailFrom = "info@mailer.example"
@@ -384,7 +390,7 @@ Partial Public Class clsWorkerThread
             msg.Attachments.Add(attachDataSheet)
 
 
-            Dim smtp As New SmtpClient()
+            smtp = New SmtpClient()
             smtp.UseDefaultCredentials = False
 
 
@@ -396,16 +402,19 @@ Partial Public Class clsWorkerThread
             smtp.Host = "smtp.sendgrid.com"
             smtp.EnableSsl = True
 
-            If blnEnableSSL Then smtp.EnableSsl = False
+            If Not blnEnableSSL Then smtp.EnableSsl = False
 
             smtp.Send(msg)
             NotifyStatus("   File sent to " & sendto)
             Return True
         Catch ex As Exception
             WriteThreadLog("Error Sending email through " & IREmail.SMTPServer & " for " & ControlChars.NewLine & " (" & Err.Description & ")", 1)
-            Dim msg As String = "Email Send to " & sendto & " failed: " & ex.Message
-            NotifyStatus("    " & msg)
+            Dim outMessage As String = "Email Send to " & sendto & " failed: " & ex.Message
+            NotifyStatus("    " & outMessage)
             Return False
+        Finally
+            If smtp IsNot Nothing Then smtp.Dispose()
+            If msg IsNot Nothing Then msg.Dispose()
         End Try
     End Function
 

@@ -125,6 +125,7 @@ Partial Public Class clsWorkerThread
 
                     ' Threads 1 to 4 get a fresh GdPicturePDF; any other thread id keeps the
                     ' instance created just above.
+                    If _ThreadId >= 1 AndAlso _ThreadId <= 4 Then pdfImage.Dispose()
                     Select Case _ThreadId
                         Case 1
                             pdfImage = New GdPicturePDF()
@@ -158,16 +159,19 @@ Partial Public Class clsWorkerThread
                                 myBatchItem.PageCount = pages
                             End If
 
-                            NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
-                            myBatchItem.LastSteps &= "PDF2TIF,"
-                            pages = ConvertPDF2TIF(pdfImage, myBatchItem, False, pgProg, pglabel, TypeDesc, strErr)
+                            If continue2 Then
+                                NotifyStatus("   Converting PDF To TIF at " & IRSession.RenderDPI.ToString & "dpi Color:" & DocTypePropsArray(_ThreadId).PDFColor & " Grey:" & DocTypePropsArray(_ThreadId).PDFGreyscale)
+                                myBatchItem.LastSteps &= "PDF2TIF,"
+                                pages = ConvertPDF2TIF(pdfImage, myBatchItem, False, pgProg, pglabel, TypeDesc, strErr)
+                                myBatchItem.PageCount = pages
 
-                            If pages = 0 Then
-                                DBAddException(myBatchItem.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & strErr)
-                                RejectFile(myBatchItem, infile, outPath, "Docx File could not convert to PDF")
+                                If pages = 0 Then
+                                    DBAddException(myBatchItem.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & strErr)
+                                    RejectFile(myBatchItem, infile, outPath, "Docx File could not convert to PDF")
 
-                                NotifyError(myBatchItem.GUIID.ToString & " PDF2TIF - no pages produced")
-                                continue2 = False
+                                    NotifyError(myBatchItem.GUIID.ToString & " PDF2TIF - no pages produced")
+                                    continue2 = False
+                                End If
                             End If
                             ' The document type and page count are recorded even when the item
                             ' was rejected above.
@@ -263,6 +267,10 @@ Partial Public Class clsWorkerThread
                     ' Counted even when conversion failed, so the next pass on this item
                     ' reports ReProcessing.
                     myBatchItem.ProcessCount += 1
+                    pdfImage.CloseDocument()
+                    pdfImage.Dispose()
+                    gdPictureImaging1.Dispose()
+                    imageProc.Dispose()
 
                     If continue2 Then
                         'Begin mining process
@@ -464,7 +472,8 @@ Partial Public Class clsWorkerThread
                             End If
 
                             ' A failed read only sends the file to QA. Flow goes on, so the
-                            ' source delete and the workflow or release step below still run.
+                            ' source delete and the workflow or stamp step below still run; the
+                            ' final plain release skips mined files.
                             If readOK = False Then
                                 Dim strErrors As String = "Text Mining Confidence " & threadPages(1).Confidence & " is below set confidence of " & MiningProps(_ThreadId).QAConfidence.ToString
                                 NotifyStatus("   " & strErrors)
@@ -484,10 +493,14 @@ Partial Public Class clsWorkerThread
                                 ' go on to release whatever chkDocConfidence returns.
                                 If chkDocConfidence(threadPages(1).Confidence, "", "", MiningProps(_ThreadId).QAConfidence, DocTypePropsArray(_ThreadId).MandatoryZones) Or MiningProps(_ThreadId).SplitFiles Then
                                     If MiningProps(_ThreadId).SplitFiles Then
-                                        SplitandRelease(myBatchItem, CurrentUser.EmailAddress)
-                                        SplitExtractCount += pages
-                                        DeleteSourceFile(myBatchItem)
-                                        myBatchItem.Success = True
+                                        If SplitandRelease(myBatchItem, CurrentUser.EmailAddress) Then
+                                            SplitExtractCount += pages
+                                            DeleteSourceFile(myBatchItem)
+                                            myBatchItem.Success = True
+                                        Else
+                                            NotifyStatus("   File Rejected:" & strMsgboxTemp)
+                                            QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, strMsgboxTemp, SplitExtractCount)
+                                        End If
 
                                     ElseIf DocTypePropsArray(_ThreadId).SplitEveryN Then
                                         If SplitEveryN(myBatchItem, CurrentUser.EmailAddress) Then
@@ -502,11 +515,16 @@ Partial Public Class clsWorkerThread
                                     Else
                                         'Release  file
                                         SplitExtractCount += 1
-                                        Dim OutFile As String = Temp_Path() & System.IO.Path.GetFileNameWithoutExtension(myBatchItem.ImageFile) & ".pdf"
+                                        Dim OutFile As String = System.IO.Path.Combine(Temp_Path(), myBatchItem.GUIID & ".pdf")
                                         System.Threading.Thread.Sleep(500)
-                                        ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
+                                        Dim released As Boolean = ConvertImage2PDF(myBatchItem.ImageFile, OutFile, pages)
                                         System.Threading.Thread.Sleep(500)
-                                        ReleaseFile(myBatchItem, OutFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released Then released = ReleaseFile(myBatchItem, OutFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If released = False Then
+                                            NotifyStatus("   File Rejected: could not release " & Path.GetFileName(OutFile))
+                                            QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, "Text mined file could not be released", SplitExtractCount)
+                                            Continue While
+                                        End If
                                         myBatchItem.Success = True
                                     End If
                                 Else
@@ -566,7 +584,7 @@ Partial Public Class clsWorkerThread
                                 ReleaseFile(myBatchItem, myBatchItem.sourcefile, strReleaseErr, "", "", 1)
                                 myBatchItem.Success = True
                                 DeleteSourceFile(myBatchItem)
-                            ElseIf myBatchItem.Success = False Then
+                            ElseIf myBatchItem.Success = False And Not MiningProps(_ThreadId).TextMining And Not MiningProps(_ThreadId).BarcodeMining Then
                                 ReleaseFile(myBatchItem, myBatchItem.PDFFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
                                 myBatchItem.Success = True
                                 DeleteSourceFile(myBatchItem)

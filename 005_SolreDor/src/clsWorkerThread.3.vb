@@ -210,7 +210,7 @@ Partial Public Class clsWorkerThread
             gdpicp.CloseDocument()
             gdpicp.Dispose()
 
-            ThreadSaveImagetoPDF = True
+            ThreadSaveImagetoPDF = (gdstat2 = GdPictureStatus.OK)
 
         Catch ex As Exception
             ThreadSaveImagetoPDF = False
@@ -438,7 +438,7 @@ Partial Public Class clsWorkerThread
                         confirmedbarcodepositions = ""
                         confirmedbarcodeType = ""
                         For i As Integer = 0 To newPage1barcodes.Length - 1
-                            If newPage1barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And newPage1barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength Then
+                            If newPage1barcodes(i).Length >= DocTypePropsArray(_ThreadId).MinLength And (DocTypePropsArray(_ThreadId).MaxLength = 0 Or newPage1barcodes(i).Length <= DocTypePropsArray(_ThreadId).MaxLength) Then
                                 confirmedbarcodes += newPage1barcodes(i) & "|"
                                 confirmedConf += newbarcodeConf(i) & "|"
                                 confirmedbarcodepositions += newbarcodepositions(i) & "|"
@@ -488,7 +488,7 @@ Partial Public Class clsWorkerThread
                 ' pattern uses a %bar token. Without one, any barcodes are accepted.
                 If InStr(MiningProps(_ThreadId).FileRenameString, "%bar") > 0 Or InStr(MiningProps(_ThreadId).FolderString, "%bar") > 0 Then
                     If Not threadPages(1).Barcodes = "" Then
-                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > newPage1barcodes.Length Then
+                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Split(threadPages(1).Barcodes, "|").Length Then
                             strMessage = "Not enough Barcodes were found on Page 1"
                             ValidateBarcodeExtractions = False
                             Exit Function
@@ -716,7 +716,7 @@ Partial Public Class clsWorkerThread
             RejectFile = True
 
         Catch ex As Exception
-            ModDB.DBAddException(thisGUID, "ReleaseRejected", RejectFile, ex.Message)
+            ModDB.DBAddException(thisGUID, "ReleaseRejected", "RejectFile", ex.Message)
             RejectFile = False
         End Try
     End Function
@@ -748,8 +748,7 @@ Partial Public Class clsWorkerThread
                 Dim result As GdPictureStatus = gdpicconvert.LoadFromFile(inFile, DocumentFormat.DocumentFormatDOCX)
 
                 If result = GdPictureStatus.OK Then
-                    gdpicconvert.SaveAsPDF(outpdf, PdfConformance.PDF)
-                    Return True
+                    Return gdpicconvert.SaveAsPDF(outpdf, PdfConformance.PDF) = GdPictureStatus.OK
                 Else
                     Return False
                 End If
@@ -761,10 +760,12 @@ Partial Public Class clsWorkerThread
     End Function
 
     Public Function ConvertImage2PDF(ByVal inImage As String, ByVal OutPDF As String, ByRef outPageCount As Integer) As Boolean
+        Dim gdpictemp As New GdPictureImaging()
+        Dim i As Integer
         Try
-            Dim gdpictemp As New GdPictureImaging()
             Dim pgCnt As Integer
-            Dim i = gdpictemp.CreateGdPictureImageFromFile(inImage)
+            Dim gdStat As GdPictureStatus
+            i = gdpictemp.CreateGdPictureImageFromFile(inImage)
             pgCnt = gdpictemp.GetPageCount(i)
             ' The page count is returned before conversion, so the caller gets it even when the
             ' conversion later fails.
@@ -784,14 +785,14 @@ Partial Public Class clsWorkerThread
             ' A multipage image goes through the multipage TIFF route. A single page is saved
             ' directly.
             If pgCnt > 1 Then
-                gdpictemp.PdfCreateFromMultipageTIFF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdpictemp.PdfCreateFromMultipageTIFF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             Else
-                gdpictemp.SaveAsPDF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
+                gdStat = gdpictemp.SaveAsPDF(i, OutPDF, False, "temp", "", "", "LanmeRix", "ImageRamp")
             End If
 
             gdpictemp.ReleaseGdPictureImage(i)
 
-            If gdpictemp.GetStat = GdPictureStatus.OK Then
+            If gdStat = GdPictureStatus.OK Then
                 Return True
             Else
                 Return False
@@ -799,7 +800,10 @@ Partial Public Class clsWorkerThread
 
         Catch ex As Exception
             NotifyError("ConvertImage2PDF" & ex.ToString)
+            If i <> 0 Then gdpictemp.ReleaseGdPictureImage(i)
             Return False
+        Finally
+            gdpictemp.Dispose()
         End Try
     End Function
 

@@ -107,7 +107,7 @@ Partial Public Class clsWorkerThread
                 End If
 
                 icounter = 0
-                icounter = strZoneList.Split("|").Length
+                icounter = barcodeString.Split("|").Length
                 ' This can only be true when page 1 is inside the loop, that is, when no separator
                 ' page was removed.
                 If i = 1 And icounter < DocTypePropsArray(_ThreadId).ExpectedBarcodeCount Then
@@ -268,15 +268,14 @@ Partial Public Class clsWorkerThread
             Dim regexString As String = ""
 
 
-            newPDF.SetAuthor(CurrentUser.UserName)
-            newPDF.SetTitle(fileName)
-            newPDF.SetProducer("LanmeRix LLC")
-
             If PDFSettings.SaveToPDFA Then
                 newPDF.NewPDF(GdPicture14.PdfConformance.PDF_A_1a)
             Else
                 newPDF.NewPDF()
             End If
+            newPDF.SetAuthor(CurrentUser.UserName)
+            newPDF.SetTitle(fileName)
+            newPDF.SetProducer("LanmeRix LLC")
 
             If _PDFMono Then
                 docPDF.LoadFromFile(inThreadDoc.MonoPDF, False)
@@ -453,7 +452,7 @@ Partial Public Class clsWorkerThread
             ' The value passed in is discarded. Only the confidence check below decides rejection.
             blnRejectFile = False
             Dim iQAconf As Integer
-            If Not threadPages(startpage).Confidence = "" Then
+            If Not threadPages(originalStartPage).Confidence = "" Then
                 iQAconf = ModDB.GetDataKey(threadPages(originalStartPage).Confidence, 0, "|")
                 ' Barcode mining is compared against the document type threshold. Other mining is
                 ' compared against the QAConfidence value of MiningProps.
@@ -484,7 +483,7 @@ Partial Public Class clsWorkerThread
                     ' ".rejected" is added after the original extension, for example a.pdf becomes
                     ' a.pdf.rejected.
                     If IRSession.RejectToSource Then NewRBFile = MiningProps(_ThreadId).SourceFolder & "\" & Path.GetFileNameWithoutExtension(FoutPath) & Path.GetExtension(FoutPath) & ".rejected"
-                    ModDB.DBAddDocumentProcessed(NewRBFile, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newDocID, inThreadDoc.GUIID, endpage - startpage, "", "PDFImage", "Split And Saved", "qc")
+                    ModDB.DBAddDocumentProcessed(NewRBFile, CurrentUser.EmailAddress, MiningProps(_ThreadId).DocumentType, newDocID, inThreadDoc.GUIID, (endpage - startpage) + 1, "", "PDFImage", "Split And Saved", "qc")
                     If MiningProps(_ThreadId).TextMining Then
                         ModDB.dbUpdateDocumentOCRMining(newDocID, threadPages(originalStartPage).RegexResults, threadPages(originalStartPage).Confidence, MiningProps(_ThreadId).FileRenameString, "")
                     ElseIf MiningProps(_ThreadId).BarcodeMining Then

@@ -66,7 +66,10 @@ Partial Public Class clsWorkerThread
                     myFolname = GetDataKey(strBarcodes, 0, "|")
 
                     myFolname = Path.GetDirectoryName(myFolname)
-                    If Not Directory.Exists(myFolname) Then dbUpdateDocumentStatus(mvarGUIID, "Rejected", "The Destination directory does not exist.", 0)
+                    If Not Directory.Exists(myFolname) Then
+                        dbUpdateDocumentStatus(mvarGUIID, "Rejected", "The Destination directory does not exist.", 0)
+                        Return False
+                    End If
 
                     tmpStr = tmpStr.Replace("%qrfolder", myFolname)
                     If tmpStr.ToLower.Contains("%barpath") Then
@@ -135,9 +138,12 @@ Partial Public Class clsWorkerThread
 
             End If
             If ThreadFileInUse(infile) Then
+                Thread.Sleep(500)
                 If ThreadFileInUse(infile) Then
                     mvarExceptionCount += 1
                     DBAddException(mvarGUIID, "FileInUse", "Open File", "File Is In use by another process")
+                    dbUpdateDocumentStatus(mvarGUIID, "Rejected", "File Is In use by another process", 0)
+                    Return False
                 Else
 
                     MoveFile(infile, outDestPath)
@@ -356,7 +362,7 @@ Partial Public Class clsWorkerThread
                 End If
                 inTextMined = Path.GetFileName(outpath) & "|" & inTextMined
                 If inBarcodes <> "" Then inTextMined &= inBarcodes
-                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader Then
+                If Not DocTypePropsArray(_ThreadId).RemoveCSVHeader And strWriteText.BaseStream.Length = 0 Then
                     strWriteText.WriteLine(strFields)
                 End If
 
@@ -382,17 +388,24 @@ Partial Public Class clsWorkerThread
                 End If
 
 
-                Dim xmlWriteText As StreamWriter
+                Dim priorXML As String = ""
+                If DocTypePropsArray(_ThreadId).SaveCSVFrequency <> 0 AndAlso File.Exists(XMLPath) Then
+                    priorXML = File.ReadAllText(XMLPath).Replace("</Index>", "").TrimEnd()
+                End If
 
-                xmlWriteText = File.CreateText(XMLPath)
-                xmlWriteText.WriteLine("<?xml version=""1.0"" ?>")
-                xmlWriteText.WriteLine("<Index>")
+                Using xmlWriteText As StreamWriter = File.CreateText(XMLPath)
+                If priorXML = "" Then
+                    xmlWriteText.WriteLine("<?xml version=""1.0"" ?>")
+                    xmlWriteText.WriteLine("<Index>")
+                Else
+                    xmlWriteText.WriteLine(priorXML)
+                End If
                 Dim Cnt As Integer = 0
-                For i As Integer = 1 To fldCount
+                For i As Integer = 0 To Math.Min(fldCount, fldnames.Length) - 1
                     xmlLine = "<index" & (Cnt + 1)
                     If Not IsNothing(fldnames(i)) Then
                         If fldnames(i).ToLower = "filepath" Then valnames(i) = outpath
-                        xmlLine &= " name=" & Chr(34) & fldnames(i) & Chr(34) & ">" & valnames(i)
+                        xmlLine &= " name=" & Chr(34) & System.Security.SecurityElement.Escape(fldnames(i)) & Chr(34) & ">" & System.Security.SecurityElement.Escape(valnames(i))
                         xmlLine &= "</index" & (Cnt + 1) & ">"
                         xmlWriteText.WriteLine(xmlLine)
                         Cnt = Cnt + 1
@@ -402,9 +415,10 @@ Partial Public Class clsWorkerThread
                 Next
                 xmlWriteText.WriteLine("</Index>")
                 xmlWriteText.Close()
+                End Using
             End If
         Catch ex As Exception
-
+            NotifyError("    Index data export failed: " & ex.Message)
         End Try
     End Sub
 
@@ -428,7 +442,7 @@ Partial Public Class clsWorkerThread
 
 
             newImage = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(Indoc.ImageFile)
-            Dim srcPage As Integer
+            Dim srcPage, firstPage As Integer
             For i = 1 To _gdPictureImaging(_ThreadId).GetPageCount(newImage)
                 _gdPictureImaging(_ThreadId).SelectPage(newImage, CInt(i))
                 srcPage = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImage(newImage)
@@ -444,6 +458,7 @@ Partial Public Class clsWorkerThread
 
                 If i = 1 Then
                     tifimage = _gdPictureImaging(_ThreadId).TiffCreateMultiPageFromGdPictureImage(srcPage)
+                    firstPage = srcPage
                 Else
                     _gdPictureImaging(_ThreadId).TiffAppendPageFromGdPictureImage(tifimage, srcPage)
                     _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(srcPage)
@@ -462,6 +477,7 @@ Partial Public Class clsWorkerThread
             _gdPictureImaging(_ThreadId).PdfCreateFromMultipageTIFF(tifimage, MonoPDF, False, "ImageRamp", "Sample Imaging Co", "", "", "")
 
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(tifimage)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(firstPage)
 
             Indoc.MonoFile = MonoTIF
             Indoc.MonoPDF = MonoPDF

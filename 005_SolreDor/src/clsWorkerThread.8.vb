@@ -17,7 +17,7 @@ Partial Public Class clsWorkerThread
             TotalWordCount = Regex.Matches(Inword, "\S+").Count
             If Not (Inword.Contains(" ")) Then
                 fullBlock = True
-                TotalWordCount = 1
+                TotalWordCount = 0
             End If
             If TotalWordCount > 4000 Then
                 TotalWordCount = 1
@@ -31,8 +31,7 @@ Partial Public Class clsWorkerThread
             Dim LineCnt As Integer = IROCR(_ThreadId).Blk_getLineCnt(inBlock)
             Dim LineText As String = ""
             ' With no space in Inword, only words equal to or starting with Inword count, ignoring
-            ' case. Only the first such word on each line counts. The divisor stays 1, so matches
-            ' on several lines add up rather than average.
+            ' case. Only the first such word on each line counts, and the matches are averaged.
             If fullBlock = True Then
 
                 For line = 0 To LineCnt - 1
@@ -48,6 +47,7 @@ Partial Public Class clsWorkerThread
                                 TopQuality = Quality
                             End If
                             TotalQuality += Quality
+                            TotalWordCount = TotalWordCount + 1
 
                             Exit For
                         End If
@@ -74,8 +74,8 @@ Partial Public Class clsWorkerThread
                 Next
             End If
             ' / is floating division and storing it back in an Integer rounds to nearest, half to
-            ' even: 250 / 3 = 83.33 gives 83. A zero divisor makes the conversion throw, and the
-            ' catch returns 0.
+            ' even: 250 / 3 = 83.33 gives 83. With nothing counted the result is 0.
+            If TotalWordCount = 0 Then TotalWordCount = 1
             TotalQuality = TotalQuality / TotalWordCount
 
             ' Averages above 101 are reported as 0, the same value the catch returns.
@@ -150,6 +150,7 @@ Partial Public Class clsWorkerThread
         Dim tiffZoneFile As String
         Dim ZoneTop, ZoneLeft, ZoneWidth, ZoneHeight As Single
         Dim PageCnt As Integer = 1
+        Dim srcLoaded, zoneLoaded As Boolean
         Try
 
             Dim i As Integer = 1
@@ -168,6 +169,7 @@ Partial Public Class clsWorkerThread
             aLeft = MiningProps(_ThreadId).AnchorLeft
             aTop = MiningProps(_ThreadId).AnchorTop
             ThreadImage(_ThreadId) = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(inFile)
+            srcLoaded = True
             ' Only page 1 is cut unless SplitFiles is set.
             If Not (MiningProps(_ThreadId).SplitFiles) Then
                 pagecount = 1
@@ -178,15 +180,17 @@ Partial Public Class clsWorkerThread
                     zoneResults = inFields(i).zoneLocation
                     If zoneResults.Length > 0 Then
 
-                        ' GetZoneLocations takes the page ByRef, so a sixth field in the zone
-                        ' string sets PageCnt itself, and with it the page selected below and the
-                        ' loop position. "last" gives 99 and a number gives that page.
-                        GetZoneLocations(CStr(inFields(i).zoneLocation), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, PageCnt, aLeft, aTop)
+                        ' A sixth field in the zone string sets zonePage, and with it the page
+                        ' selected below but not the loop position. "last" gives 99, taken as the
+                        ' image's last page, and a number gives that page.
+                        Dim zonePage As Integer = PageCnt
+                        GetZoneLocations(CStr(inFields(i).zoneLocation), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, zonePage, aLeft, aTop)
+                        If zonePage = 99 Then zonePage = _gdPictureImaging(_ThreadId).GetPageCount(ThreadImage(_ThreadId))
 
 
                         zoneArray = Split(zoneResults, ":")
 
-                        _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), PageCnt)
+                        _gdPictureImaging(_ThreadId).SelectPage(ThreadImage(_ThreadId), zonePage)
                         Dim w As Double = _gdPictureImaging(_ThreadId).GetWidth(ThreadImage(_ThreadId))
                         Dim h As Double = _gdPictureImaging(_ThreadId).GetHeight(ThreadImage(_ThreadId))
                         ' Only the left edge is checked, and only a warning is logged; the zone is
@@ -195,22 +199,27 @@ Partial Public Class clsWorkerThread
                             NotifyError("   Warning, OCR zone location is out of the pages boundary: Page" + PageCnt.ToString + ":" + Path.GetFileName(inFile))
                         End If
                         ImageID(_ThreadId) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ThreadImage(_ThreadId), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight)
+                        zoneLoaded = True
 
                         tiffZoneFile = "Thread" + _ThreadId.ToString + "\Page" + PageCnt.ToString + "Zone" + i.ToString + ".tif"
                         ' CCITT Group 4 is a bilevel encoding.
                         _gdPictureImaging(_ThreadId).SaveAsTIFF(ImageID(_ThreadId), ModCCP.Temp_Path + "\" + tiffZoneFile, GdPicture14.TiffCompression.TiffCompressionCCITT4)
                         _gdPictureImaging(_ThreadId).TiffCloseMultiPageFile(ImageID(_ThreadId))
                         _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+                        zoneLoaded = False
                     End If
 
                 Next
             Next
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
+            srcLoaded = False
 
             StoreOCRZoneFiles = True
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   StoreOCRZoneFiles:" + st.GetFrame(0).GetFileLineNumber.ToString + ex.Message)
+            If zoneLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
+            If srcLoaded Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ThreadImage(_ThreadId))
             Return False
         End Try
     End Function
@@ -220,6 +229,7 @@ Partial Public Class clsWorkerThread
     ''' strOCRConfidence already holds, and pagecount still returns the full page count.
     ''' </summary>
     Private Function ReadPDFTextMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As ModuleStartUp.structTextMining, ByRef strOCRConfidence As String) As Boolean
+        Dim gdpPDF As New GdPicture14.GdPicturePDF
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
             Dim x, y, PageCnt As Integer
@@ -230,7 +240,6 @@ Partial Public Class clsWorkerThread
             Dim tmpX(5) As Integer
             Dim tmpY(5) As Integer
             Dim tmpH(5) As Integer
-            Dim gdpPDF As New GdPicture14.GdPicturePDF
             Dim CharString As String
             CharString = ""
             If _OCRisNumeric = True Then
@@ -270,8 +279,8 @@ Partial Public Class clsWorkerThread
                 threadPages(PageCnt).TesseractOCR = ""
                 threadPages(PageCnt).LanmeRixOCR = ""
                 threadPages(PageCnt).OCRText = ""
-                ' Inches here, so page size over rendered pixel size gives inches per pixel. The
-                ' zone loop switches the unit to points, so this is set again for each page.
+                ' Inches here, so page size over rendered pixel size gives inches per pixel, and
+                ' the zone areas below are read in inches too.
                 gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
                 ' An 8.5 in wide page rendered 1700 px wide gives 0.005 in per pixel.
                 xMult = gdpPDF.GetPageWidth / GDImaging.GetWidth(pdfHandle)
@@ -288,7 +297,7 @@ Partial Public Class clsWorkerThread
                         tmpy1 = y * yMult
                         tmpx2 = width(_ThreadId) * xMult
                         tmpy2 = height(_ThreadId) * yMult
-                        gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitPoint)
+                        gdpPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
 
                         If gdpPDF.GetPageTextArea(tmpx1, tmpy1, tmpx2, tmpy2).Length > 0 Then
                             strOCRConfidence = strOCRConfidence + "100|"
@@ -300,12 +309,15 @@ Partial Public Class clsWorkerThread
                 Next
                 NotifyStatus("   Page " + PageCnt.ToString + ":" + threadPages(PageCnt).RegexResults + ",(" + threadPages(PageCnt).Confidence + ")")
             Next
+            GDImaging.ReleaseGdPictureImage(pdfHandle)
             gdpPDF.CloseDocument()
             gdpPDF.Dispose()
             Return True
         Catch ex As Exception
             Dim st As New StackTrace(ex, True)
             NotifyError("   ReadPDFTextMiningZones:" + st.GetFrame(0).GetFileLineNumber.ToString + ex.Message)
+            gdpPDF.CloseDocument()
+            gdpPDF.Dispose()
             Return False
         End Try
     End Function

@@ -13,6 +13,7 @@ Partial Public Class clsWorkerThread
     ''' OCR levels. inFields needs at least 10 elements.
     ''' </summary>
     Private Function ReadOCRTessThreadMiningZones(ByVal inFileName As String, ByRef pagecount As Integer, ByRef inFields() As ModuleStartUp.structTextMining) As Boolean
+        Dim GD2 As Integer
         Try
             WriteThreadLog("ReadPDFTextMiningZones:", 3)
             Dim ocrResults(10) As String
@@ -28,7 +29,6 @@ Partial Public Class clsWorkerThread
             Dim stringParse() As String
             Dim zoneItems As Integer
             Dim GD1 As Integer
-            Dim GD2 As Integer
             Dim GD3 As Integer
             Dim attempt1Level As Integer
             Dim attempt2Level As Integer
@@ -80,6 +80,7 @@ Partial Public Class clsWorkerThread
                     SetGDROIFull()
                     If inFields(x).zoneLocation.Length > 3 Then
                         'Scan once with the default tesseract setting.  Then, scan again if a rotation was detected
+                        If GD2 <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)
                         GD2 = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), x1, y1, x2, y2)
                         _gdPictureImaging(_ThreadId).GetStat()
                         If ModCCP.IRSession.loggingLevel >= 3 Then
@@ -115,7 +116,7 @@ Partial Public Class clsWorkerThread
                                 Case 270
                                     _gdPictureImaging(_ThreadId).Rotate(GD2, RotateFlipType.Rotate90FlipNone)
                             End Select
-                            tessOCR = StartOCR(GD2, zonePage, attempt2Level, attempt2Angle, inFields(1).ocrChars)
+                            tessOCR = StartOCR(GD2, zonePage, attempt2Level, attempt2Angle, inFields(x).ocrChars)
                             ' The rotated re-read wins only with a strictly higher level. On a tie
                             ' the first text stays.
                             If attempt2Level > attempt1Level Then
@@ -176,12 +177,15 @@ Partial Public Class clsWorkerThread
                 threadPages(selPage).TesseractConfidence = threadPages(selPage).Confidence
 
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)         'B2.2 Release the GDCloned Image Stream
+                GD2 = 0
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD1)         'B2.2 Release the GDCloned Image Stream
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD3)         'B2.2 Release the GDCloned Image Stream
             Next
             _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))         'B2.2 Release the Image Stream
             Return True
         Catch ex As Exception
+            If GD2 <> 0 Then _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2)
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             Return False
         End Try
     End Function
@@ -240,20 +244,19 @@ Partial Public Class clsWorkerThread
                     _gdPictureImaging(_ThreadId).SelectPage(ImageID(_ThreadId), selPage)
                     Dim temp1 As Integer = _gdPictureImaging(_ThreadId).GetWidth(ImageID(_ThreadId))
                     Dim temp2 As Integer = _gdPictureImaging(_ThreadId).GetHeight(ImageID(_ThreadId))
-                    ' Binarization and dilation change the page image in place, so a later zone on
-                    ' the same page is converted again. Sensitivity is scaled to a fraction, e.g.
-                    ' 35 becomes 0.35.
+                    ' Binarization changes the page image in place, so a later zone on the same
+                    ' page is converted again; dilation runs on the clip only. Sensitivity is
+                    ' scaled to a fraction, e.g. 35 becomes 0.35.
                     If OCRSettings.OCRAdaptiveThreshold = True Then _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(ImageID(_ThreadId), DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100, DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
-                    If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(ImageID(_ThreadId))
                     GD2(selFields) = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImageArea(ImageID(_ThreadId), x1, y1, x2, y2)
                     _gdPictureImaging(_ThreadId).GetStat()
+                    If OCRSettings.OCRThickenCharacters = True Then _gdPictureImaging(_ThreadId).FxBitonalDilate4(GD2(selFields))
                     ' Each zone clip replaces the Windows clipboard contents.
                     _gdPictureImaging(_ThreadId).CopyToClipboard(GD2(selFields))
-                    ' All three zones use the first field's ocrChars and regex rule.
-                    ocrResults(selFields) = StartOCR(GD2(selFields), 1, attempt1Level, attempt1Angle, inFields(1).ocrChars)
+                    ocrResults(selFields) = StartOCR(GD2(selFields), 1, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     If ocrResults(selFields) = "" Then      'Attempt a second time using a different set of scan attempts.
                         ' The retry passes the zone number as the second argument instead of 1.
-                        ocrResults(selFields) = StartOCR(GD2(selFields), selFields, attempt1Level, attempt1Angle, inFields(1).ocrChars)
+                        ocrResults(selFields) = StartOCR(GD2(selFields), selFields, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     End If
                     ocrResults(selFields) = CleanupResults(ocrResults(selFields), DocTypePropsArray(ThreadId).SplitIfContains,
                     DocTypePropsArray(ThreadId).SplitOnCOntainingString) 'Remove Extraneous blank lines
@@ -267,7 +270,7 @@ Partial Public Class clsWorkerThread
                             Case 270
                                 _gdPictureImaging(_ThreadId).Rotate(GD2(selFields), RotateFlipType.Rotate90FlipNone)
                         End Select
-                        tessOCR = StartOCR(GD2(selFields), selFields, attempt2Level, attempt2Angle, inFields(1).ocrChars)
+                        tessOCR = StartOCR(GD2(selFields), selFields, attempt2Level, attempt2Angle, inFields(selFields).ocrChars)
                         If attempt2Level > attempt1Level Then
                             ocrResults(selFields) = tessOCR
                         End If
@@ -275,14 +278,14 @@ Partial Public Class clsWorkerThread
                     intOCRLevel(selFields) = attempt1Level
                 End If
                 If stringList(selFields).Length > 3 Then
-                    If inFields(1).RegexRule <> "" Then
+                    If inFields(selFields).RegexRule <> "" Then
                         threadPages(selFields).OCRText = ocrResults(selFields)
-                        ocrResults(selFields) = GetRegexExpression(inFields(1).RegexRule, ocrResults(selFields))
+                        ocrResults(selFields) = GetRegexExpression(inFields(selFields).RegexRule, ocrResults(selFields))
                     End If
                     ' A failed regex is marked by level -1 and the Confidence text "Failed Regex-"
                     ' plus the raw OCR text. An empty read without a regex failure gives "No
                     ' Data". These go into threadPages by zone number, not page number.
-                    If inFields(1).RegexRule <> "" And ocrResults(selFields).Length = 0 Then
+                    If inFields(selFields).RegexRule <> "" And ocrResults(selFields).Length = 0 Then
                         intOCRLevel(selFields) = -1
                         threadPages(selFields).Confidence = "Failed Regex-" & threadPages(selFields).OCRText
                     Else
@@ -308,6 +311,7 @@ Partial Public Class clsWorkerThread
                 threadPages(1).TesseractConfidence &= intOCRLevel(selFields) & "|"
                 _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(GD2(selFields))         'B2.2 Release the GDCloned Image Stream
             Next
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             selPage = 1
             ' The status line is sent only when zone 1 produced a value, since page 1's
             ' RegexResults holds zone 1's result.
@@ -317,6 +321,7 @@ Partial Public Class clsWorkerThread
 
             Return True
         Catch ex As Exception
+            _gdPictureImaging(_ThreadId).ReleaseGdPictureImage(ImageID(_ThreadId))
             Return False
         End Try
     End Function

@@ -43,7 +43,7 @@ Partial Public Class clsWorkerThread
 
 
             If strInFile <> "" Then
-                Dim oGdImaging As New GdPicture14.GdPictureImaging
+                Using oGdImaging As New GdPicture14.GdPictureImaging
                 Dim outFile As String = inDocItem.ImageFile
                 Dim BlankRatio As Single
                 Dim whiteCount As Single
@@ -94,7 +94,7 @@ Partial Public Class clsWorkerThread
                         ' during the loop.
                         Application.DoEvents()
                         If _extractimages Then
-                            If oGdPDF.GetEmbeddedFileCount > 1 Then
+                            If oGdPDF.GetPageImageCount > 1 Then
                                 NotifyStatus("Warning: More than 1 image found on page " & pagenum.ToString)
                             End If
                             ' Only the first embedded image is taken, even when the warning above
@@ -173,6 +173,7 @@ Partial Public Class clsWorkerThread
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             ' Share of white exceeding black, e.g. 990000 white and 10000 black
                             ' give (990000 - 10000) / 990000, about 0.99. Higher means emptier.
                             BlankRatio = (whiteCount - blackCount) / whiteCount
@@ -243,6 +244,7 @@ Partial Public Class clsWorkerThread
                     ' 0 signals that the PDF could not be opened.
                     Return 0
                 End If
+                End Using
 
 
             Else
@@ -270,7 +272,7 @@ Partial Public Class clsWorkerThread
         Try
             Dim strInFile As String = inDocItem.sourcefile
             If strInFile <> "" Then
-                Dim oGdImaging As New GdPicture14.GdPictureImaging
+                Using oGdImaging As New GdPicture14.GdPictureImaging
                 Dim outFile As String = Temp_Path() & inDocItem.GUIID.ToString & ".tif"
                 Dim BlankRatio As Single
                 Dim whiteCount As Single
@@ -356,6 +358,7 @@ Partial Public Class clsWorkerThread
                             If blackCount <= 0 Then
                                 blackCount = 1
                             End If
+                            If whiteCount <= 0 Then whiteCount = 1
                             BlankRatio = (whiteCount - blackCount) / whiteCount
                             threadPages(pagenum).BlankRatio = BlankRatio
                         Else
@@ -385,18 +388,18 @@ Partial Public Class clsWorkerThread
 
                     oGdImaging.ReleaseGdPictureImage(hNewImage) ' When finished, release the Bitmap object to free memory.
                     oGdImaging.ReleaseGdPictureImage(hOrigImage) ' When finished, release the Bitmap object to free memory.
-                    ' ImageFile is set before the page count check below.
-                    inDocItem.ImageFile = outFile
                     If pageindex <> PageCount Then
                         NotifyError("   ***Error: PDF Rendering page count " & pageindex.ToString & " does not match inbound page count " & PageCount.ToString)
                         outFile = ""
 
                     End If
+                    inDocItem.ImageFile = outFile
 
                 Else
                     NotifyStatus("   Can't open TIF file: " & strInFile & ControlChars.NewLine & " " & oGdImaging.GetStat.ToString)
                     Return 0
                 End If
+                End Using
             Else
                 NotifyStatus("   No File available to Enhance.")
             End If
@@ -646,7 +649,6 @@ Partial Public Class clsWorkerThread
                                     Else
                                         errorString = "No barcodes found on page " & startPage.ToString & " when expected every " & countpages.ToString & " pages."
                                     End If
-                                    errorString = "No barcode on page " & startPage.ToString & " when expecting every " & countpages.ToString & " pages."
                                     RejectFile(inDocument, strNewName, Errordesc, errorString)
 
                                     NotifyStatus("   " & errorString)
@@ -668,10 +670,7 @@ Partial Public Class clsWorkerThread
                                     ModDB.dbUpdateDocumentBarMining(strGUID, strRegexData, OCRConfidence, strRenamefield, strFolderfield)
                                 End If
                             End If
-                        End If
-
-
-                        If MiningProps(_ThreadId).TextMining Then
+                        ElseIf MiningProps(_ThreadId).TextMining Then
                             If SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, False) Then
                                 System.Threading.Thread.Sleep(300)
                                 If MiningProps(_ThreadId).TextMining Then

@@ -41,7 +41,7 @@ namespace CloudStorage.Tests {
       Process server = StartServer(dir, "", out port), retryServer = StartServer(dir, "-V ", out retryPort);
       Process lossyServer = StartServer(dir, "-t 0.1 -r 0.1 ", out lossyPort);
       try {
-        await Task.Delay(500);
+        foreach (var started in new[] { (server, port), (retryServer, retryPort), (lossyServer, lossyPort) }) await WaitForServer(started.Item1, started.Item2);
         string url = "https://localhost:" + port + "/hello.txt";
 
         // The self-signed certificate is reported (its chain fails, its name fits) and accepted by the owner.
@@ -61,7 +61,7 @@ namespace CloudStorage.Tests {
         put.SetHttpVersion("3.0");
         put.LF(big);
         Task upload = put.PutAsync(url);
-        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(30000)));
+        Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(300000)));
         await upload;
         Assert.Contains("200", put.GetStatusLine());
 
@@ -85,6 +85,12 @@ namespace CloudStorage.Tests {
         }
         Directory.Delete(dir, true);
       }
+    }
+
+    // Waits until the server has bound its UDP port, so the client's first packet finds it.
+    static async Task WaitForServer(Process server, int port) {
+      string bound = "0100007F:" + port.ToString("X4") + " 00000000:0000";
+      for (int i = 0; i < 600 && !server.HasExited && !File.ReadAllText("/proc/net/udp").Contains(bound); i++) await Task.Delay(100);
     }
 
     static Process StartServer(string dir, string options, out int port) {

@@ -78,5 +78,26 @@ namespace CloudStorage.Tests {
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
       Assert.Equal(2, frames.Count);
     }
+
+    // An ACK frame with ECN counts (type 3: largest 5, delay 0, no extra ranges, first range 2, counts 1 2 3)
+    // followed by a PING: the counts belong to the ACK, and the PING is the next frame.
+    [Fact]
+    public void AckWithEcnCountsIsReadWhole() {
+      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.Vx("030500000201020301"));
+      Assert.Equal(2, frames.Count);
+      Assert.Equal(5L, ((AckFrame2)frames[0]).GetLargestAcked());
+      Assert.IsType<PingFrame3>(frames[1]);
+    }
+
+    // A delayed ACK (ACK needed, not queued, timer set) waits while its timer runs and goes out once the timer has expired.
+    [Fact]
+    public void DelayedAckWaitsForItsTimer() {
+      AckState state = new AckState(new ReceiveManager(new QuicConnection(null, null, null)));
+      state.ackNeeded = true;
+      state.ackTimerDeadline = MonotonicClock.NowMilliseconds() + 600000;
+      Assert.Null(state.BuildAckFrame(true));
+      state.ackTimerDeadline = 1;
+      Assert.NotNull(state.BuildAckFrame(true));
+    }
   }
 }

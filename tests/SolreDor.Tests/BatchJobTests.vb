@@ -118,6 +118,36 @@ Public Class BatchJobTests
     End Sub
 
     ''' <summary>
+    ''' A profile clicked in the list after Start (single-profile mode) leaves the other checked profile
+    ''' collected under its own name: its file is recorded and released as that profile's.
+    ''' </summary>
+    <Fact>
+    Public Sub ProfileClickedWhileWatchingLeavesTheOtherProfilesFilesUnderTheirOwnName()
+        Dim id As String = Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim names As String() = {"Click" & id & "a", "Click" & id & "b"}
+        WorkerJobTests.MakePage(Path.Combine(Directory.CreateDirectory(Path.Combine(root, "a", "in")).FullName, "plain.png"), "", "Plain page")
+        Directory.CreateDirectory(Path.Combine(root, "b", "in"))
+        Isolated(names, Sub()
+                            For Each n As String In {"a", "b"}
+                                MakeProfile(names(If(n = "a", 0, 1)), New MiningDef With {.SourceFolder = Path.Combine(root, n, "in"), .DestinationFolder = Path.Combine(root, n, "out"),
+                                                                                         .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                            Next
+                            Using f As frmMain = OpenMainWindow()
+                                Dim watch As frmWatchFolder = WatchScreen(f)
+                                watch.btnStart.PerformClick()
+                                ' before the first round (6 s after the press) the user clicks the other profile
+                                watch.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Single(Function(n) n.Text = names(1)).PerformClick()
+                                Assert.True(WaitFor(Function() Statuses(names(0)) = "Completed"), Statuses(names(0)))
+                                Assert.Equal({"plain.pdf"}, Released(Path.Combine(root, "a", "out")))
+                                ' the round ends (single-profile mode stops the watch) before the watch is stopped
+                                Assert.True(WaitFor(Function() Not watch.CircularProgress1.Visible))
+                                watch.btnStart.PerformClick()
+                                Assert.Equal("stopped", watch.btnStart.Tag)
+                            End Using
+                        End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The manual batch runs the files of its folder under the profile of slot 0, which Start loads, into
     ''' its own destination folder (not the profile's), and ends with the button back and "Batch Complete".
     ''' </summary>
@@ -269,6 +299,51 @@ Public Class BatchJobTests
                              Assert.Equal("Completed,Rejected", Statuses(name))
                              Assert.Equal({"first.png"}, Released(outFolder))
                          End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' Two documents sent to QA by a profile that saves CSV and XML into one file a day, both released
+    ''' from the queue: the day's CSV has its header once and a row for each document, and the XML is whole.
+    ''' </summary>
+    <Fact>
+    Public Sub DocumentsReleasedFromQAShareOneCsvHeaderAndWriteWholeXml()
+        Dim name As String = "Export" & Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName, outFolder As String = Path.Combine(root, "out")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "first.png"), "", "")
+        WorkerJobTests.MakePage(Path.Combine(inFolder, "second.png"), "", "")
+        Isolated({name}, Sub()
+                             SaveINISetting(DefaultiniFile, "General", "RejectToQA", "True")
+                             SaveINISetting(DefaultiniFile, "OCR", "OCRMode", "Tesseract")
+                             SaveINISetting(App_Path() & "settings\" & name & ".ini", "Output", "SaveCSVFrequency", "2")
+                             Dim props As New MiningDef With {.SourceFolder = inFolder, .DestinationFolder = outFolder, .FileRenameString = "%filename", .FolderString = "",
+                                                              .WorkflowName = "", .TextMining = True, .QAConfidence = 60, .SaveCSV = True, .SaveXML = True}
+                             ReDim props.Fields(10)
+                             props.Fields(1).Name = "Word"
+                             props.Fields(1).zoneLocation = "OCR:80:395:230:80"
+                             MakeProfile(name, props)
+                             Using f As frmMain = OpenMainWindow()
+                                 OpenProfile(f, name)
+                                 f.txtQAFolder.Text = Path.Combine(root, "qa")
+                                 f.btnSaveDocType.PerformClick()
+                                 Dim watch As frmWatchFolder = WatchScreen(f)
+                                 watch.btnStart.PerformClick()
+                                 Dim tree As DevComponents.Tree.TreeGX = f.Controls.Find("TreeGXQA", True).Cast(Of DevComponents.Tree.TreeGX).Single
+                                 Dim queue = Function() tree.Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).Where(Function(n) n.Text.EndsWith("(" & name & ")")).ToList
+                                 Assert.True(WaitFor(Function() queue().Count = 2), Statuses(name))
+                                 Assert.True(WaitFor(Function() watch.lblStartTitle.Text = "Waiting"))
+                                 watch.btnStart.PerformClick()
+                                 Do While queue().Count > 0
+                                     tree.SelectedNode = queue().First
+                                     f.btnRelease2.PerformClick()
+                                 Loop
+                             End Using
+                             Assert.Equal("Completed,Completed", Statuses(name))
+                         End Sub)
+        Dim day As String = Now.Date.ToString("yyyy-MM-dd")
+        Dim csv As String() = File.ReadAllLines(Path.Combine(outFolder, day & ".csv"))
+        Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
+        Assert.Equal({"first.png|", "second.png|"}, csv.Skip(1).Select(Function(l) l.Substring(0, l.IndexOf("|") + 1)).OrderBy(Function(l) l))
+        Assert.Equal("Index", System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Name.LocalName)
     End Sub
 
     ''' <summary>

@@ -25,6 +25,21 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>The Watch tab opened again shows the same watch screen; none piles up behind it.</summary>
+    <Fact>
+    Public Sub TheWatchTabOpenedTwiceKeepsOneWatchScreen()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.TabItemWatching.PerformClick()
+                      Dim watch As frmWatchFolder = f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single
+                      f.btnQCViewer.PerformClick()
+                      f.TabItemWatching.PerformClick()
+                      Assert.Same(watch, f.TabControlPanelWatch.Controls.OfType(Of frmWatchFolder).Single)
+                      Assert.Same(f.TabItemWatch, f.tabMain.SelectedTab)
+                  End Using
+              End Sub)
+    End Sub
+
     <Fact>
     Public Sub SettingsControlsChangeTheProgramsSettings()
         OnSta(Sub()
@@ -37,6 +52,26 @@ Public Class FormHandlerTests
                       Assert.Equal("/tmp/released", MiningProps.DestinationFolder)
                   End Using
               End Sub)
+    End Sub
+
+    ''' <summary>SQL Server audit settings typed after the option is chosen are the ones the audit connects with.</summary>
+    <Fact>
+    Public Sub SqlServerAuditSettingsTypedAfterTheOptionReachTheAuditConnection()
+        Dim conn As String = strPrivacyAuditConn, session As IRSessionDef = IRSession
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.optDBSQL.Checked = True
+                          f.txtAuditSQLServer.Text = "auditsrv"
+                          f.txtAuditSQLDBName.Text = "audit"
+                          f.txtAuditSQLLogin.Text = "qc"
+                          f.txtAuditSQLPassword.Text = "secret"
+                          Assert.Equal("Server=auditsrv;Database=audit;User ID=qc;Password=secret;", strPrivacyAuditConn)
+                      End Using
+                  End Sub)
+        Finally
+            strPrivacyAuditConn = conn : IRSession = session
+        End Try
     End Sub
 
     ''' <summary>A saved profile appears in the doc-type tree; clicking it opens it for editing.</summary>
@@ -85,6 +120,24 @@ Public Class FormHandlerTests
                       Assert.Equal(zoom * 1.25F, f.treeGXResults.Zoom, 3)
                       f.btnZoomSearchOut.PerformClick()
                       Assert.Equal(zoom, f.treeGXResults.Zoom, 3)
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>In the PDF save options, PDF/A clears encryption along with the restrictions, so the PDF/A save is not encrypted.</summary>
+    <Fact>
+    Public Sub PdfAInTheSaveOptionsClearsEncryptionWithTheRestrictions()
+        OnSta(Sub()
+                  Using dlg As New frmSave
+                      dlg.Show()
+                      dlg.chkDisableCopy.Checked = True
+                      dlg.chkDisablePrint.Checked = True
+                      Assert.True(dlg.chkEncrypt.Checked)
+                      dlg.chksaveToPDFA.Checked = True
+                      Assert.False(dlg.chkEncrypt.Checked)
+                      dlg.btnSave.PerformClick()
+                      Assert.True(PDFSettings.SaveToPDFA)
+                      Assert.False(PDFSettings.PDFEncrypt)
                   End Using
               End Sub)
     End Sub

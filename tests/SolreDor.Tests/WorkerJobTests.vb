@@ -73,6 +73,21 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub ProfileExpectingTwoPagesIsReadBackWithIt()
+        Directory.CreateDirectory(App_Path() & "settings")
+        Dim profile As String = "Ini" & Guid.NewGuid.ToString("N")
+        SaveINISetting(App_Path() & "settings\" & profile & ".ini", "Barcodes", "Expect2Pages", "True")
+        Assert.True(LoadProcessingSettings(profile).TwoPagesExpected)
+    End Sub
+
+    <Fact>
+    Public Sub WorkerNamesAPageWithTwelveBarcodesAfterItsFirstBarcode()
+        Dim worker As New clsWorkerThread(1)
+        Assert.Equal("B01", worker.GetThreadOutputString("%bar1", "B01|B02|B03|B04|B05|B06|B07|B08|B09|B10|B11|B12", "", "|"))
+        Assert.Equal("12", worker.GetThreadOutputString("%NumBarcodes", "B01|B02|B03|B04|B05|B06|B07|B08|B09|B10|B11|B12", "", "|"))
+    End Sub
+
+    <Fact>
     Public Sub WorkerReleasesABarcodedPageUnderItsBarcodeAndCountsItCompleted()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
@@ -86,6 +101,43 @@ Public Class WorkerJobTests
                  .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True}, bars)
         Assert.True(File.Exists(Path.Combine(root, "out", "INV20417.pdf")))
         Assert.Equal(before + 1, dbGetDocStatusCount("Completed"))
+    End Sub
+
+    <Fact>
+    Public Sub ProfileWithoutAMaxLengthKeepsItsBarcodesAndNamesTheFileAfterThem()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "NOMAX0042", "")
+        UseMariaDBAudit()
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 0 ' no MaxLength key in the profile's INI: no upper limit
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True}, bars)
+        Assert.True(File.Exists(Path.Combine(root, "out", "NOMAX0042.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub DailyIndexFilesHoldOneHeaderAndAnEntryForEveryReleasedFile()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "one.png"), "DAY0001", "")
+        MakePage(Path.Combine(inFolder, "two.png"), "DAY0002", "")
+        UseMariaDBAudit()
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        bars.Type = 4 ' Code 128
+        bars.MaxLength = 40
+        bars.SaveCSVFrequency = 2 ' one CSV and one XML a day
+        Dim outFolder As String = Path.Combine(root, "out")
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = outFolder,
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%bar1", .FolderString = "", .WorkflowName = "", .BarcodeMining = True,
+                 .SaveCSV = True, .SaveXML = True}, bars)
+        Assert.Equal(2, Directory.GetFiles(outFolder, "*.pdf").Length)
+        Dim csv As String() = File.ReadAllLines(Directory.GetFiles(outFolder, "*.csv").Single)
+        Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
+        Assert.Equal(3, csv.Length)
+        Dim xml = System.Xml.Linq.XDocument.Load(Directory.GetFiles(outFolder, "*.xml").Single)
+        Assert.Equal(2, xml.Root.Elements("index1").Count)
     End Sub
 
     <Fact>
@@ -111,6 +163,17 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub WorkerReportsAnImageItCouldNotWriteAsPdf()
+        Dim root As String = NewFolder()
+        Dim png As String = Path.Combine(root, "page.png")
+        MakePage(png, "", "Page one")
+        Dim worker As New clsWorkerThread(1)
+        Dim pages As Integer
+        ' the image reads, but its PDF cannot be written where there is no folder
+        Assert.False(worker.ConvertImage2PDF(png, Path.Combine(root, "no such folder", "page.pdf"), pages))
+    End Sub
+
+    <Fact>
     Public Sub WorkerReadsTheTextOfAZoneAndNamesTheReleasedFileAfterIt()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
@@ -124,6 +187,34 @@ Public Class WorkerJobTests
         mining.Fields(1).zoneLocation = "OCR:80:395:230:80"
         RunBatch(inFolder, mining, LoadProcessingSettings("none"))
         Assert.Equal({"ZEBRA.pdf"}, Directory.GetFiles(mining.DestinationFolder).Select(Function(f) Path.GetFileName(f)).ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub TextMinedDocumentWhoseSplitFailsGoesToQA()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA")
+        OCRSettings.OCRMode = "tesseract"
+        UseMariaDBAudit()
+        Dim name As String = "Split" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        Dim mining As New MiningDef With {.DocumentType = name, .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%field1", .FolderString = "", .WorkflowName = "", .TextMining = True, .SplitFiles = True}
+        ReDim mining.Fields(10)
+        mining.Fields(1).Name = "Word"
+        mining.Fields(1).zoneLocation = "OCR:80:395:230:80"
+        Dim bars As structBarcode = LoadProcessingSettings("none")
+        ' page 1 must carry two values, and carries one: the split refuses the document
+        bars.FindMultiple = True
+        bars.ExpectedBarcodeCount = 2
+        RunBatch(inFolder, mining, bars)
+        Try
+            Assert.Equal("QC", BatchJobTests.Statuses(name))
+        Finally
+            ' out of the QA queue again, so that later tests' windows do not open it
+            For Each r As DataRow In getDataSet("SELECT ProfileName, UniqueID FROM DocsProcessed", strPrivacyAuditConn, "mySQL").Tables(0).Rows
+                If r(0).ToString = name Then dbUpdateDocumentStatus(r(1).ToString, "Deleted", "", 0)
+            Next
+        End Try
     End Sub
 
     <Fact>
