@@ -322,7 +322,7 @@ namespace CloudStorage
             }
         }
 
-        private static string EscapeJson(string value)
+        internal static string EscapeJson(string value)
         {
             if (value == null) return value;
             StringBuilder sb = new StringBuilder(value.Length);

@@ -1194,7 +1194,7 @@ switch(operation){
 case 2:
 body.Append("{\r\n");
 body.Append("\"name\":\"");
-body.Append(EscapeJson(folderName.ToText()));
+body.Append(ItemSyncClient.EscapeJson(folderName.ToText()));
 body.Append("\"\r\n}");
 SetRequestBody(JsonEncoder.ToBytes(body.ToText()));
 break;
@@ -1220,9 +1220,9 @@ case 4:
 item=FindItem(itemId.ToText());
 body.Append("{\r\n");
 body.Append("\"Name\":\"");
-body.Append(EscapeJson(item.GetName()));
+body.Append(ItemSyncClient.EscapeJson(item.GetName()));
 body.Append("\",\r\n\"Description\":\"");
-body.Append(EscapeJson(item.GetDescription()));
+body.Append(ItemSyncClient.EscapeJson(item.GetDescription()));
 body.Append("\",\r\n\"ExpirationDate\":\"");
 body.Append(item.GetExpirationDate());
 body.Append("\",\r\n\"Parent\":{\r\n \"Id\":\"");
@@ -1254,7 +1254,7 @@ case 12:
 link=FindLink(linkId.ToText());
 body.Append("{\r\n");
 body.Append("\"Title\":\"");
-body.Append(EscapeJson(link.GetTitle()));
+body.Append(ItemSyncClient.EscapeJson(link.GetTitle()));
 body.Append("\",\r\n\"ShareAccessLevel\":\"");
 body.AppendNumber(link.GetAccessLevel());
 body.Append("\",\r\n\"ExpirationDate\":\"");
@@ -1303,7 +1303,7 @@ body.Append("{\r\n");
 // one.
 if(fileName.Length()>0){
 body.Append("\"Name\":\"");
-body.Append(EscapeJson(fileName.ToText()));
+body.Append(ItemSyncClient.EscapeJson(fileName.ToText()));
 body.Append("\",");
 }
 body.Append("\r\n\"Parent\":{\r\n \"Id\":\"");
@@ -1537,14 +1537,14 @@ requestBody.Append("],\r\n");
 }
 }
 requestBody.Append("\"Subject\":\"");
-requestBody.Append(EscapeJson(emailSubject.ToText()));
+requestBody.Append(ItemSyncClient.EscapeJson(emailSubject.ToText()));
 requestBody.Append("\",\r\n\"Body\":\"");
-requestBody.Append(EscapeJson(emailBody.ToText()));
+requestBody.Append(ItemSyncClient.EscapeJson(emailBody.ToText()));
 requestBody.Append("\",\r\n");
 }
 if(((StringUtil)this).LengthOf(link.GetTitle())!=0){
 requestBody.Append("\"Title\":\"");
-requestBody.Append(EscapeJson(link.GetTitle()));
+requestBody.Append(ItemSyncClient.EscapeJson(link.GetTitle()));
 requestBody.Append("\",\r\n");
 }
 if(((StringUtil)this).LengthOf(link.GetExpirationDate())!=0){
@@ -1576,23 +1576,6 @@ requestBody.Append("\"ShareAccessRight\":{\"ShareAccessRightType\":\"ViewOnline\
 requestBody.Append("\"MaxDownloads\":\"");
 requestBody.AppendNumber(link.GetMaxDownloads());
 requestBody.Append("\"\r\n}");
-}
-private static string EscapeJson(string value){
-if(value==null)return"";
-System.Text.StringBuilder sb=new System.Text.StringBuilder(value.Length);
-foreach(char c in value){
-switch(c){
-case '"':sb.Append("\\\"");break;
-case '\\':sb.Append("\\\\");break;
-case '\n':sb.Append("\\n");break;
-case '\r':sb.Append("\\r");break;
-case '\t':sb.Append("\\t");break;
-default:
-if(c<0x20)sb.Append("\\u").Append(((int)c).ToString("x4"));else sb.Append(c);
-break;
-}
-}
-return sb.ToString();
 }
 private void BuildPermissionJson(TextBuffer body,SharePermission permission,bool useDraftIds){
 body.Clear();
