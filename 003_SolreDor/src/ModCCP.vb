@@ -392,9 +392,6 @@ Module ModCCP
                 Else
                     OutFile = MiningProps.DestinationFolder & "\" & OutFile
                 End If
-                ' splitName is what SendgridMail attaches, so it is set for every split before its
-                ' pages are written.
-                myDocs(b + 1).splitName = OutFile
                 tmpArry = mytreeNode.DataKeyString.Split("|")
                 If tmpArry.Length > 2 Then
 
@@ -447,6 +444,8 @@ Module ModCCP
                         End If
                     End If
                 Next
+                ' splitName is what SendgridMail attaches, so it is set once %page is replaced and
+                ' names the file saved below.
                 myDocs(b + 1).splitName = OutFile
                 PDFSettings.PDFEncrypt = PDFSettings.PDFEncrypt
                 ' Any restriction, encryption or linearization goes through the secured SaveToFile

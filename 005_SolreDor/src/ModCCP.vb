@@ -386,7 +386,6 @@ Module ModCCP
                 If Not IsPathInsideFolder(ModuleStartUp.MiningProps.DestinationFolder, outFileName) Then
                     Throw New IOException("Output file is outside the destination folder: " & outFileName)
                 End If
-                myDocs(thisSplit + 1).splitName = outFileName
 
                 ' DataKeyString is a "|" list whose item 1 is the first page of the split, and
                 ' column 1 of the node holds its page count. Start 4 with count 3 gives pages 4 to
@@ -448,6 +447,7 @@ Module ModCCP
                     End If
 
                 Next ' page
+                ' Set once %page is replaced, so it names the file saved below.
                 myDocs(thisSplit + 1).splitName = outFileName
                 PDFSettings.PDFEncrypt = PDFSettings.PDFEncrypt
                 ' Linearize alone also takes this branch, so a linearize-only output is saved
