@@ -74,7 +74,7 @@ Partial Public Class frmMain
             IRSession.AuditDBType = "SQL"
             ' The string is built from the IRSession values at the moment this option is checked.
             ' Later edits in the four SQL boxes rebuild it while this option stays checked.
-            strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
+            RefreshAuditSQLConn()
         ElseIf optDBMySQL.Checked Then
             ' The MySQL choice leaves strPrivacyAuditConn as it was.
             IRSession.AuditDBType = "mySQL"

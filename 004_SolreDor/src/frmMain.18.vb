@@ -597,7 +597,7 @@ NextField:
             strPrivacyAuditConn = strAuditSelriTiaConn
         ElseIf optDBSQL.Checked Then
             IRSession.AuditDBType = "SQL"
-            strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
+            RefreshAuditSQLConn()
         ElseIf optDBMySQL.Checked Then
             IRSession.AuditDBType = "mySQL"
         Else

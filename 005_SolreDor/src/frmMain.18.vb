@@ -58,7 +58,7 @@ Partial Public Class frmMain
             ' The string is built from the session values at the moment the option changes. Later
             ' edits in the four SQL boxes rebuild it while this option stays checked. Example: server
             ' "srv", database "audit" gives "Server=srv;Database=audit;User ID=...;Password=...;".
-            strPrivacyAuditConn = "Server=" & IRSession.AuditSQLServer & ";Database=" & IRSession.AuditSQLDBName & ";User ID=" & IRSession.AuditUserName & ";Password=" & IRSession.AuditUserPWD & ";"
+            RefreshAuditSQLConn()
         ElseIf optDBMySQL.Checked Then
             IRSession.AuditDBType = "mySQL"
         Else
