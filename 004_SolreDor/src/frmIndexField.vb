@@ -90,9 +90,9 @@ Public Class frmIndexField
                     AddParameters(da2.SelectCommand, {tempFieldName})
                     da2.Fill(DSCollections)
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
-                    sqlstring = "Select * from dbindex where IndexName=?"
+                    sqlstring = "Select * from dbindex where IndexName=? and FieldName=?"
                     Dim da As New OleDb.OleDbDataAdapter(sqlstring, ConnString)
-                    AddParameters(da.SelectCommand, {tempIndexName})
+                    AddParameters(da.SelectCommand, {tempIndexName, tempFieldName})
                     da.Fill(DSCollections)
                 End If
             ElseIf IndexProps.IndexDBType.ToLower.StartsWith("sql") Then
@@ -212,7 +212,7 @@ Public Class frmIndexField
 
     ''' <summary>
     ''' Returns True when a matching row exists and also when the query fails, so callers abort the
-    ''' save in both cases. Outside internal profiles it always queries with OleDb.
+    ''' save in both cases. Outside internal profiles it queries with OleDb unless LoadUI set an SQL connection.
     ''' </summary>
     Private Function IsFieldExists() As Boolean
         Try
@@ -230,6 +230,11 @@ Public Class frmIndexField
                     AddParameters(da.SelectCommand, {tempIndexName, Trim(txtFieldName.Text)})
                     da.Fill(dsf)
                 End If
+            ElseIf tempFieldMode <> "NEW" AndAlso (IndexProps.IndexDBType.ToLower.StartsWith("sql") Or IndexProps.IndexDBType.ToLower = "dratetro") Then
+                sqlstring = "Select * from IndexProfiles where FieldName=@p0"
+                Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
+                AddParameters(da2.SelectCommand, {Trim(txtFieldName.Text)})
+                da2.Fill(dsf)
             Else
                 sqlstring = "Select * from dbindex where IndexName =? and FieldName=?"
                 Dim da As New OleDb.OleDbDataAdapter(sqlstring, ConnString)
@@ -275,7 +280,7 @@ Public Class frmIndexField
 
     ''' <summary>
     ''' Validates the input, offers to add a Documents column, then inserts or updates the field
-    ''' row. The outer catch discards any error.
+    ''' row. The outer catch reports any error.
     ''' </summary>
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
         Try
@@ -304,7 +309,7 @@ Public Class frmIndexField
                 End If
             End If
             If (Strings.Left(txtDefault.Text, 1)) = "%" Then
-                If ((txtDefault.Text.ToLower.StartsWith("%date")) And (txtDefault.Text.ToLower.StartsWith("%filepath")) And (txtDefault.Text.ToLower.StartsWith("%filesize")) And (txtDefault.Text.ToLower.StartsWith("%time")) And (txtDefault.Text.ToLower.StartsWith("%hour")) And (txtDefault.Text.ToLower.StartsWith("%minute")) And (txtDefault.Text.ToLower.StartsWith("%utctime")) And (txtDefault.Text.ToLower.StartsWith("%page")) And (txtDefault.Text.ToLower.StartsWith("%filetype")) And (txtDefault.Text.ToLower.StartsWith("%filename")) And (txtDefault.Text.ToLower.StartsWith("%userid")) And (txtDefault.Text.ToLower.StartsWith("%domain")) And (txtDefault.Text.ToLower.StartsWith("%numbarcodes")) And (txtDefault.Text.ToLower.StartsWith("%company")) And (Strings.Left(txtDefault.Text.ToLower, 4) <> "%bar")) Then
+                If ((Not ((txtDefault.Text.ToLower.StartsWith("%date")) Or (txtDefault.Text.ToLower.StartsWith("%filepath")) Or (txtDefault.Text.ToLower.StartsWith("%filesize")) Or (txtDefault.Text.ToLower.StartsWith("%time")) Or (txtDefault.Text.ToLower.StartsWith("%hour")) Or (txtDefault.Text.ToLower.StartsWith("%minute")) Or (txtDefault.Text.ToLower.StartsWith("%utctime")) Or (txtDefault.Text.ToLower.StartsWith("%page")) Or (txtDefault.Text.ToLower.StartsWith("%filetype")) Or (txtDefault.Text.ToLower.StartsWith("%filename")) Or (txtDefault.Text.ToLower.StartsWith("%userid")) Or (txtDefault.Text.ToLower.StartsWith("%domain")) Or (txtDefault.Text.ToLower.StartsWith("%numbarcodes")) Or (txtDefault.Text.ToLower.StartsWith("%company")))) And (Strings.Left(txtDefault.Text.ToLower, 4) <> "%bar")) Then
                     MsgBox("Warning, the default keyword is not supported")
                     Exit Sub
                 End If
@@ -350,6 +355,8 @@ Public Class frmIndexField
                     Dim mydbcon = ""
                     If IndexProps.IndexDBType.ToLower = "sql" Then
                         mydbcon = "Server=" & IndexProps.indexSQLServer & ";Database=" & IndexProps.indexSQLDBName & ";User ID=" & IndexProps.indexSQLLoginName & ";Password=" & IndexProps.indexSQLPassword & ";"
+                    ElseIf IndexProps.IndexDBType.ToLower = "dratetro" Then
+                        mydbcon = "Data Source=" & IndexProps.indexSQLServer & "; Initial Catalog=DRATETROServiceOrders; User id=" & IndexProps.indexSQLLoginName & "; Password=" & IndexProps.indexSQLPassword & ";"
                     ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                         DBName = IndexProps.IndexDBName
                         mydbcon = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & DBName & "; User Id=; Password="
@@ -448,16 +455,16 @@ Public Class frmIndexField
                         ' The order counter is raised before the insert and is not lowered if the
                         ' insert fails.
                         tempFieldMaxOrder = tempFieldMaxOrder + 1
-                        sqlStrIndex = "INSERT INTO dbindex ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[AllowedCharacters] ) "
-                        sqlStrIndex &= " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)"
+                        sqlStrIndex = "INSERT INTO dbindex ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[AllowedCharacters],[RegexRule] ) "
+                        sqlStrIndex &= " VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)"
 
                         If IndexProps.IndexDBType.ToLower = "sql" Then
 
                             ' The SQL insert writes DropDownAllowAddNew as the literal 'True' and
                             ' has no AllowedCharacters column. Flags go in as the strings
                             ' "True"/"False" through CStr.
-                            sqlStrIndex = "INSERT INTO indexprofiles ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[DropDownAllowAddNew] ) "
-                            sqlStrIndex &= " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, 'True')"
+                            sqlStrIndex = "INSERT INTO dbindex ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[DropDownAllowAddNew],[RegexRule] ) "
+                            sqlStrIndex &= " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, 'True', @p13)"
 
                             Dim cnSettings = New SqlClient.SqlConnection
                             cnSettings.ConnectionString = ConnString
@@ -466,13 +473,16 @@ Public Class frmIndexField
                             Dim myCmd = New SqlClient.SqlCommand()
                             myCmd.Connection = cnSettings
                             myCmd.CommandText = sqlStrIndex
-                            AddParameters(myCmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField})
-                            myCmd.ExecuteNonQuery()
-                            cnSettings.Close()
+                            AddParameters(myCmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField, RegexRule})
+                            Try
+                                myCmd.ExecuteNonQuery()
+                            Finally
+                                cnSettings.Close()
+                            End Try
                         ElseIf IndexProps.IndexDBType.ToLower = "dratetro" Then
 
-                            sqlStrIndex = "INSERT INTO dbindex ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[DropDownAllowAddNew] ) "
-                            sqlStrIndex &= " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, 'True')"
+                            sqlStrIndex = "INSERT INTO indexprofiles ([IndexName], [FieldName], [DataType], [DefaultValue],[ShowUI],[DisplayName],[InputBoxType], [Required], [AllowModify],[DisplayOrder],[DropDownSourceTable],[DropDownTextField],[DropDownValueField],[DropDownAllowAddNew],[RegexRule] ) "
+                            sqlStrIndex &= " VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, 'True', @p13)"
 
                             Dim cnSettings = New SqlClient.SqlConnection
                             cnSettings.ConnectionString = ConnString
@@ -481,9 +491,12 @@ Public Class frmIndexField
                             Dim myCmd = New SqlClient.SqlCommand()
                             myCmd.Connection = cnSettings
                             myCmd.CommandText = sqlStrIndex
-                            AddParameters(myCmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField})
-                            myCmd.ExecuteNonQuery()
-                            cnSettings.Close()
+                            AddParameters(myCmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField, RegexRule})
+                            Try
+                                myCmd.ExecuteNonQuery()
+                            Finally
+                                cnSettings.Close()
+                            End Try
 
 
                         ElseIf IndexProps.IndexDBType.ToLower = "access" Then
@@ -495,7 +508,7 @@ Public Class frmIndexField
                             ' OleDb binds parameters by position. The @pN names are ignored, so
                             ' the value order must match the ? markers and the column list. Jet
                             ' gets the flags as Boolean.
-                            AddParameters(Cmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, ShowUI, DisplayNameValue, ControlType, AllowEmpty, AllowModify, tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField, SpecialCharsValue})
+                            AddParameters(Cmd, {tempIndexName, FieldNameValue, strFolderField, DefaultValueText, ShowUI, DisplayNameValue, ControlType, AllowEmpty, AllowModify, tempFieldMaxOrder, DropDownSourceTable, DropDownTextField, DropDownValueField, SpecialCharsValue, RegexRule})
                             Cmd.ExecuteNonQuery()
                             Conn.Close()
 
@@ -528,8 +541,11 @@ Public Class frmIndexField
                         myCmd.Connection = cnSettings
                         myCmd.CommandText = sqlStrIndex
                         AddParameters(myCmd, {FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), DropDownSourceTable, DropDownTextField, DropDownValueField, txtRegex.Text, SelFieldId})
-                        myCmd.ExecuteNonQuery()
-                        cnSettings.Close()
+                        Try
+                            myCmd.ExecuteNonQuery()
+                        Finally
+                            cnSettings.Close()
+                        End Try
                     ElseIf IndexProps.IndexDBType.ToLower = "dratetro" Then
                         sqlStrIndex = "Update indexprofiles set [FieldName] = @p0,[DataType]=@p1,[DefaultValue]=@p2,[ShowUI]=@p3, DisplayName=@p4, InputBoxType=@p5,Required=@p6, AllowModify =@p7,DropDownSourceTable=@p8, DropDownTextField=@p9, DropDownValueField=@p10, RegexRule=@p11 Where ID=@p12"
 
@@ -541,8 +557,11 @@ Public Class frmIndexField
                         myCmd.Connection = cnSettings
                         myCmd.CommandText = sqlStrIndex
                         AddParameters(myCmd, {FieldNameValue, strFolderField, DefaultValueText, CStr(ShowUI), DisplayNameValue, ControlType, CStr(AllowEmpty), CStr(AllowModify), DropDownSourceTable, DropDownTextField, DropDownValueField, txtRegex.Text, SelFieldId})
-                        myCmd.ExecuteNonQuery()
-                        cnSettings.Close()
+                        Try
+                            myCmd.ExecuteNonQuery()
+                        Finally
+                            cnSettings.Close()
+                        End Try
 
 
                     ElseIf IndexProps.IndexDBType.ToLower = "access" Then
@@ -575,7 +594,7 @@ Public Class frmIndexField
 
             End Try
         Catch ex As Exception
-
+            MsgBox("Error:" & Err.Description, MsgBoxStyle.Exclamation)
         End Try
 
     End Sub
