@@ -4,6 +4,7 @@ Public Class frmIndexSettings
     Dim DBName As String
     Dim bOrderChanged As Boolean = False
     Dim gdPDF As GdPicture14.GdPicturePDF
+    Dim callerPDF As GdPicture14.GdPicturePDF
     Dim gdIMaging As GdPicture14.GdPictureImaging
     Dim locImage As Integer
     Dim mousedownx As Integer
@@ -23,6 +24,7 @@ Public Class frmIndexSettings
         ' This call is required by the designer.
         InitializeComponent()
         gdPDF = ingdPDF
+        callerPDF = ingdPDF
         ' Add any initialization after the InitializeComponent() call.
 
     End Sub
@@ -124,8 +126,9 @@ Public Class frmIndexSettings
                 If IndexProps.IndexDBType.ToLower = "sql" Then
                     ConnString = "Server=" & IndexProps.indexSQLServer & ";Database=" & IndexProps.indexSQLDBName & ";User ID=" & IndexProps.indexSQLLoginName & ";Password=" & IndexProps.indexSQLPassword & ";"
 
-                    dbCmd = "Select * from dbindex "
+                    dbCmd = "Select * from dbindex where IndexName=@IndexName order by DisplayOrder"
                     Dim da As New SqlClient.SqlDataAdapter(dbCmd, ConnString)
+                    da.SelectCommand.Parameters.AddWithValue("@IndexName", tempIndexName)
                     da.Fill(ds)
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                     DBName = IndexProps.IndexDBName
@@ -162,9 +165,10 @@ Public Class frmIndexSettings
             End If
 
             ' A result with any column count other than 15 causes RegexRule to be added to the
-            ' stored table. The DataSet already filled here does not gain that column.
+            ' stored table, and to the DataSet already filled here if it lacks that column.
             If ds.Tables(0).Columns.Count <> 15 Then
                 mIndexFile.InsertColumn("RegexRule", ConnString, IndexProps.IndexDBType.ToLower)
+                If Not ds.Tables(0).Columns.Contains("RegexRule") Then ds.Tables(0).Columns.Add("RegexRule")
 
             End If
 
@@ -177,7 +181,7 @@ Public Class frmIndexSettings
                 subItems(0) = New ListViewItem.ListViewSubItem(item, dRow.Item("DataType").ToString)
                 subItems(1) = New ListViewItem.ListViewSubItem(item, dRow.Item("DefaultValue").ToString)
 
-                If dRow.Item("ShowUI") IsNot Nothing AndAlso CBool(dRow.Item("ShowUI")) Then
+                If Not IsDBNull(dRow.Item("ShowUI")) AndAlso CBool(dRow.Item("ShowUI")) Then
                     subItems(2) = New ListViewItem.ListViewSubItem(item, "Yes")
                     subItems(3) = New ListViewItem.ListViewSubItem(item, dRow.Item("DisplayName").ToString)
                     subItems(4) = New ListViewItem.ListViewSubItem(item, dRow.Item("InputBoxType").ToString)
@@ -224,13 +228,12 @@ Public Class frmIndexSettings
 
     ''' <summary>
     ''' Seeds a new profile with a FilePath field whose default is %filepath. The insert always goes
-    ''' through OleDb, whatever IndexDBType is, and any failure is ignored.
+    ''' through OleDb, whatever IndexDBType is, and the field is listed only once the insert succeeds.
     ''' </summary>
     Private Sub NewFieldList()
         Try
             Dim item As New ListViewItem("FilePath")
             Dim subItems() As ListViewItem.ListViewSubItem = New ListViewItem.ListViewSubItem(8) {}
-            lvfields.Items.Add(item)
             subItems(0) = New ListViewItem.ListViewSubItem(item, "Text")
             subItems(1) = New ListViewItem.ListViewSubItem(item, "%filepath")
             subItems(2) = New ListViewItem.ListViewSubItem(item, "No")
@@ -253,10 +256,15 @@ Public Class frmIndexSettings
             cmd.Connection = conn
             cmd.CommandText = dbcmd
             cmd.Parameters.AddWithValue("@IndexName", tempIndexName)
-            cmd.ExecuteNonQuery()
-            conn.Close()
+            Try
+                cmd.ExecuteNonQuery()
+            Finally
+                conn.Close()
+            End Try
+            lvfields.Items.Add(item)
 
         Catch ex As Exception
+            MsgBox("Error Adding Index Field: " & ex.Message, MsgBoxStyle.Exclamation)
         End Try
     End Sub
 
@@ -380,7 +388,7 @@ Public Class frmIndexSettings
                 If IndexProps.IndexDBType.ToLower = "sql" Then
                     Dim dbcmd As String
                     dbcmd = "Delete from dbindex Where IndexName = @IndexName and FieldName=@FieldName"
-                    Dim sqlconn As New SqlClient.SqlConnection
+                    Using sqlconn As New SqlClient.SqlConnection
                     Dim sqlcmd As New SqlClient.SqlCommand
                     sqlconn.ConnectionString = ConnString
                     sqlconn.Open()
@@ -390,6 +398,7 @@ Public Class frmIndexSettings
                     sqlcmd.Parameters.AddWithValue("@FieldName", lvfields.SelectedItems(0).Text)
                     sqlcmd.ExecuteNonQuery()
                     sqlconn.Close()
+                    End Using
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                     Dim dbcmd As String
                     ' Access takes the Jet form "Delete * from". SQL Server uses the plain DELETE
@@ -404,6 +413,21 @@ Public Class frmIndexSettings
                     cmd.ExecuteNonQuery()
                     conn.Close()
                 End If
+            ElseIf IndexProps.IndexDBType.ToLower = "dratetro" Or IndexProps.IndexDBType.ToLower = "sql" Then
+                Dim dbcmd As String
+                Dim sqlTable As String = If(IndexProps.IndexDBType.ToLower = "dratetro", "IndexProfiles", "dbindex")
+                dbcmd = "Delete from " & sqlTable & " Where IndexName = @IndexName and FieldName=@FieldName"
+                Using sqlconn As New SqlClient.SqlConnection
+                    Dim sqlcmd As New SqlClient.SqlCommand
+                    sqlconn.ConnectionString = ConnString
+                    sqlconn.Open()
+                    sqlcmd.Connection = sqlconn
+                    sqlcmd.CommandText = dbcmd
+                    sqlcmd.Parameters.AddWithValue("@IndexName", tempIndexName)
+                    sqlcmd.Parameters.AddWithValue("@FieldName", lvfields.SelectedItems(0).Text)
+                    sqlcmd.ExecuteNonQuery()
+                    sqlconn.Close()
+                End Using
             Else
                 Dim dbcmd As String
                 dbcmd = "Delete * from dbindex Where IndexName = ? and FieldName=?"
@@ -546,8 +570,8 @@ Public Class frmIndexSettings
             Exit Sub
         End If
 
-        ' Setting DialogResult on the modal form closes it with OK once this handler returns, even
-        ' if a write below fails and shows its message.
+        ' Setting DialogResult on the modal form closes it with OK once this handler returns, unless
+        ' a write below fails, shows its message and resets it.
         If Not bOrderChanged Then
             Me.DialogResult = System.Windows.Forms.DialogResult.OK
         End If
@@ -563,7 +587,7 @@ Public Class frmIndexSettings
                 If IndexProps.IndexDBType.ToLower = "sql" Then
                     Dim dbcmd As String
 
-                    Dim sqlconn As New SqlClient.SqlConnection
+                    Using sqlconn As New SqlClient.SqlConnection
                     Dim sqlcmd As New SqlClient.SqlCommand
                     sqlconn.ConnectionString = ConnString
                     sqlconn.Open()
@@ -572,6 +596,7 @@ Public Class frmIndexSettings
                     ' row is written with 2.
                     For i = 0 To lvfields.Items.Count - 1
                         FieldName = lvfields.Items(i).Text
+                        DefaultValue = lvfields.Items(i).SubItems(2).Text
                         dbcmd = "Update dbindex set displayorder=@DisplayOrder,[DefaultValue]=@DefaultValue where indexname=@IndexName and Fieldname=@FieldName "
                         sqlcmd.CommandText = dbcmd
                         ' The same command object is reused for every row. Clearing stops
@@ -586,6 +611,7 @@ Public Class frmIndexSettings
 
                     Next
                     sqlconn.Close()
+                    End Using
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                     Dim dbcmd As String
                     conn.ConnectionString = ConnString
@@ -593,6 +619,7 @@ Public Class frmIndexSettings
                     cmd.Connection = conn
                     For i = 0 To lvfields.Items.Count - 1
                         FieldName = lvfields.Items(i).Text
+                        DefaultValue = lvfields.Items(i).SubItems(2).Text
                         dbcmd = "Update dbindex set displayorder=?,[DefaultValue]=? where indexname=? and Fieldname=? "
                         cmd.CommandText = dbcmd
                         cmd.Parameters.Clear()
@@ -611,7 +638,7 @@ Public Class frmIndexSettings
                 If IndexProps.IndexDBType.ToLower = "dratetro" Then
                     Dim dbcmd As String
 
-                    Dim sqlconn As New SqlClient.SqlConnection
+                    Using sqlconn As New SqlClient.SqlConnection
                     Dim sqlcmd As New SqlClient.SqlCommand
                     sqlconn.ConnectionString = ConnString
                     sqlconn.Open()
@@ -632,6 +659,7 @@ Public Class frmIndexSettings
 
                     Next
                     sqlconn.Close()
+                    End Using
                 Else
 
                     Dim dbcmd As String
@@ -664,6 +692,7 @@ Public Class frmIndexSettings
                 conn.Close()
             End If
             MsgBox("Update Field Error:" & Err.Description, MsgBoxStyle.Exclamation)
+            Me.DialogResult = System.Windows.Forms.DialogResult.None
 
         End Try
 
@@ -676,8 +705,9 @@ Public Class frmIndexSettings
     Private Sub btnLoadFile_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLoadSampleFile2.Click
         Try
             Me.GdViewerZones.Visible = True
-            ' Replaces the PDF object handed to the constructor. From here on, this form no longer
+            ' Replaces the PDF object handed to the constructor. From here on, gdPDF no longer
             ' refers to the caller's instance.
+            If gdPDF IsNot callerPDF Then gdPDF.Dispose()
             gdPDF = New GdPicture14.GdPicturePDF
             OpenFileDialog1.FileName = ""
             OpenFileDialog1.Filter = " Test Documents (pdf)|*.pdf"
@@ -686,14 +716,18 @@ Public Class frmIndexSettings
             If OpenFileDialog1.ShowDialog = Windows.Forms.DialogResult.OK Then
                 inputfile = OpenFileDialog1.FileName
                 gdPDF.LoadFromFile(inputfile, True)
+                Dim oldImage As Integer = Me.locImage
                 ' This local shadows the field of the same name. Copying it to Me.locImage is what
                 ' lets the move and resize handlers measure the new page.
                 Dim locImage As Integer = gdPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
                 gdIMaging = New GdPicture14.GdPictureImaging
                 Me.locImage = locImage
                 GdViewerZones.DisplayFromGdPictureImage(Me.locImage)
+                If oldImage <> 0 Then gdIMaging.ReleaseGdPictureImage(oldImage)
 
             End If
+            Me.GdViewerZones.RemoveAllRegions()
+            Array.Clear(strregions, 0, strregions.Length)
             Call DisplayOCRZones()
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -786,9 +820,9 @@ Public Class frmIndexSettings
             GdViewerZones.DisplayFromGdPictureImage(locImage)
             Dim item As String
 
-            ' This zone string is in document inches, as read from the annotation, for example
-            ' "OCR:1.5:2:3:0.5".
-            item = "OCR:" + rect.Left.ToString + ":" + rect.Top.ToString + ":" + rect.Width.ToString + ":" + rect.Height.ToString
+            ' This zone string is in page pixels, converted from the annotation's inches as in the
+            ' region handlers.
+            item = "OCR:" + CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString + ":" + CInt(rect.Width / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Height / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString
 
 
             If lvfields.SelectedItems.Count = 0 Then Exit Sub
@@ -832,6 +866,10 @@ Public Class frmIndexSettings
 
             w1 = (rect.Width) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
             h1 = (rect.Height) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            X = CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Y = CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
+            Width = w1
+            Height = h1
 
             ' DrawRectangle paints into the bitmap behind locImage, so the green frame stays in
             ' the image for every later display of it.
@@ -858,13 +896,13 @@ Public Class frmIndexSettings
             Dim rect As GdPicture14.Annotations.AnnotationRectangle
 
             rect = TryCast(GdViewerZones.GetAnnotationFromIdx(AnnotationIdx), GdPicture14.Annotations.AnnotationRectangle)
-            X = rect.Left
-            Y = rect.Top
-            Width = rect.Width
-            Height = rect.Height
+            X = CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Y = CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
+            Width = CInt(rect.Width / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Height = CInt(rect.Height / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
             Dim item As String
-            ' Stores the resized annotation's inch values directly, without converting them to
-            ' pixels.
+            ' Stores the resized annotation's inch values converted to page pixels, as in the
+            ' region handlers.
             item = "OCR:" + X.ToString + ":" + Y.ToString + ":" + Width.ToString + ":" + Height.ToString
             If lvfields.SelectedItems.Count = 0 Then Exit Sub
             Dim index As Integer = lvfields.SelectedItems(0).Index
