@@ -346,7 +346,7 @@ NextField:
             Application.DoEvents()
             If MiningProps.BarcodeMining = True Then
                 strBarcodeValues = Me.txtResultsBarcodes.Text
-                dbUpdateDocumentBarMining(mystrfile, strBarcodeValues, txtconfidence, MiningProps.FileRenameString, MiningProps.FolderString)
+                dbUpdateDocumentBarMining(mystrfile, strBarcodeValues, mybarcodes, MiningProps.FileRenameString, MiningProps.FolderString)
             End If
             txtrecognized = ""
             If MiningProps.TextMining = True Then
