@@ -276,13 +276,13 @@ Partial Public Class frmMain
 
                 ' When the zone lies on a page other than the selected one, the anchor is
                 ' recomputed and the location parsed again before that page is selected. Otherwise
-                ' page 1 is selected.
+                ' the zone's page is selected again.
                 If iPage <> _gdPictureImaging.GetSelectedPage(m_currentImage) Then
                     locGetAnchorPoint(MiningProps, MiningProps.Fields(selectedZone).zoneLocation, m_currentImage)
                     GetZoneLocations(strLocation, iLeft, iTop, iWidth, iHeight, iPage)
                     _gdPictureImaging.SelectPage(m_currentImage, iPage)
                 Else
-                    _gdPictureImaging.SelectPage(m_currentImage, 1)
+                    _gdPictureImaging.SelectPage(m_currentImage, iPage)
                 End If
 
 
