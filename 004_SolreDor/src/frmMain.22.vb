@@ -34,6 +34,7 @@ Partial Public Class frmMain
             End If
             Me.Cursor = Cursors.WaitCursor
             Dim gdImage As Integer
+            Static previewImage As Integer
             ' Work on a clone so each preview starts again from the cached image, and slider
             ' changes do not pile up on earlier results.
             gdImage = _gdPictureImaging.CreateClonedGdPictureImage(m_thresholdedimage)
@@ -75,6 +76,10 @@ Partial Public Class frmMain
 
 
             GdViewerEnhanceAfter.Clear()
+            If previewImage <> 0 Then
+                _gdPictureImaging.ReleaseGdPictureImage(previewImage)
+            End If
+            previewImage = gdImage
             ' A failed clone returns 0, and then nothing is displayed.
             If gdImage > 0 Then
                 Dim dX As Integer
@@ -150,6 +155,9 @@ Partial Public Class frmMain
             ' This overwrites m_thresholdedimage, the cached source that dfLoadEnhancementResults
             ' clones from, so the enhancement preview afterwards starts from this thresholded
             ' copy.
+            If m_thresholdedimage <> 0 Then
+                _gdPictureImaging.ReleaseGdPictureImage(m_thresholdedimage)
+            End If
             m_thresholdedimage = _gdPictureImaging.CreateClonedGdPictureImage(m_currentImage)
             ' A zero handle means the clone failed, and the method returns without thresholding or
             ' saving.
@@ -178,7 +186,7 @@ Partial Public Class frmMain
 
 
             If chkSettingsThicken.Checked Then
-                _gdPictureImaging.FxBitonalErode8(m_thresholdedimage)
+                _gdPictureImaging.FxBitonalDilate8(m_thresholdedimage)
             End If
 
             _gdPictureImaging.SaveAsTIFF(m_thresholdedimage, FileName, 4)
@@ -413,6 +421,7 @@ Partial Public Class frmMain
                             BitmapImage = CType(Image.FromFile(Temp_Path() & "/thumbnail" & imagename & ".png"), Bitmap)
 
                         End If
+                        VImage.ReleaseGdPictureImage(myImageThumb)
 
                     End If
 
@@ -422,6 +431,7 @@ Partial Public Class frmMain
 
 
                 VImage.Dispose()
+                If BitmapImage IsNot Nothing Then BitmapImage.Dispose()
 
             End If
         Catch ex As Exception
@@ -484,8 +494,10 @@ Partial Public Class frmMain
                         If CurrentDoc.DocPassword.Length = 0 Then
                             ' If no password is stored and the prompt fails, the method returns
                             ' before any node is added.
-                            If GetPassword3Tries(GDcurrentPDF) Then
+                            If GetPassword3Tries(Picturepdf) Then
                             Else
+                                Picturepdf.Dispose()
+                                VImage.Dispose()
                                 Exit Sub
                             End If
 
@@ -513,16 +525,19 @@ Partial Public Class frmMain
                     ' user had copied is replaced.
                     VImage.CopyToClipboard(myImageThumb)
                     Dim bm As Bitmap = New Bitmap(Clipboard.GetImage)
+                    VImage.ReleaseGdPictureImage(myImageThumb)
                     If CurrentDoc.DocPassword.Length > 0 Then
                         Dim gr_dest As Graphics = Graphics.FromImage(bm)
                         Dim lock As New Bitmap(My.Resources._045_lock)
                         gr_dest.DrawImage(lock, 0, 6)
+                        gr_dest.Dispose()
                         lock = Nothing
                     End If
                     If CurrentDoc.BOokMarkCount > 0 Then
                         Dim gr_dest As Graphics = Graphics.FromImage(bm)
                         Dim Bookmarks As New Bitmap(My.Resources._32_bookmark)
                         gr_dest.DrawImage(Bookmarks, 0, 60)
+                        gr_dest.Dispose()
                         Bookmarks = Nothing
                     End If
                     myDocNode.Style = Me.TreeGXDocs.Styles(1)
@@ -603,11 +618,14 @@ Partial Public Class frmMain
 
             End If
 
+            Picturepdf.Dispose()
+            VImage.Dispose()
             ' The node is added even when the PDF fails to load or the image branch throws. In
             ' that case it carries only its shortened name.
             myDocsRoot.Nodes.Add(myDocNode)
             myDocsRoot.ExpandAll()
         Catch ex As Exception
+            WriteLog("AddNewTreeItem:" + ex.Message, 1)
 
 
         End Try
