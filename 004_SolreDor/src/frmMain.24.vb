@@ -184,7 +184,10 @@ Partial Public Class frmMain
         End Try
     End Sub
     Private Sub btnDeleteAnnotation_Click(sender As Object, e As EventArgs) Handles btnDeleteAnnotation2.Click, btnPrivacyDeleteAnnotation.Click, btnQCDeleteAnnotation.Click
-        GdViewer1.DeleteAnnotation(mvarLastAnnotation)
+        If (mvarLastAnnotation >= 0) Then
+            GdViewer1.DeleteAnnotation(mvarLastAnnotation)
+            mvarLastAnnotation = -1
+        End If
         radialMenuEdit.Visible = False
     End Sub
 
@@ -221,7 +224,7 @@ Partial Public Class frmMain
                 GdViewer1.AddFreeHandAnnotInteractive(Color.White, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 1.0F)
                 GdViewer1.Cursor = Cursors.Cross
             Case "line", "default"
-                GdViewer1.AddLineAnnotInteractive(Color.White, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 0.5F)
+                GdViewer1.AddLineAnnotInteractive(Color.White, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 1.0F)
                 GdViewer1.Cursor = Cursors.Hand
 
 
@@ -244,7 +247,7 @@ Partial Public Class frmMain
                 GdViewer1.AddFreeHandAnnotInteractive(Color.Black, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 1.0F)
                 GdViewer1.Cursor = Cursors.Cross
             Case "line", "default"
-                GdViewer1.AddLineAnnotInteractive(Color.Yellow, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 0.5F)
+                GdViewer1.AddLineAnnotInteractive(Color.Black, SliderWidth.Value / 250, LineCap.Flat, LineCap.Flat, 1.0F)
                 GdViewer1.Cursor = Cursors.Hand
 
 
@@ -262,9 +265,9 @@ Partial Public Class frmMain
         Try
             ' this sub updates the current PDF with any changes like combine PDFs/
             'save 
-            Dim saveThumbTags(1000) As String
-            ' Holds tags for at most 1001 pages (indexes 0 to 1000). A page past that raises
-            ' inside the Try, and the catch below leaves the thumbnails reloaded but untagged.
+            Dim saveThumbTags(Math.Max(1000, ThumbPages2.ItemCount - 1)) As String
+            ' Holds tags for at least 1001 pages, and grows to fit the page count before and
+            ' after the reload.
             ' Untagged pages are stored as "" rather than Nothing, so the restore loop can tell a
             ' page that existed before the reload from one that did not.
             For iThumb As Integer = 0 To (ThumbPages2.ItemCount - 1)
@@ -277,6 +280,9 @@ Partial Public Class frmMain
             ' Reloading rebuilds every thumbnail and drops their tags, which is why the tags are
             ' copied out first and written back afterwards.
             ThumbPages2.LoadFromGdPicturePDF(GDcurrentPDF)
+            If ThumbPages2.ItemCount > saveThumbTags.Length Then
+                ReDim Preserve saveThumbTags(ThumbPages2.ItemCount - 1)
+            End If
 
             ' Only pages beyond the old page count still hold Nothing here, so only those take
             ' their tag from strthumbTags. Tags are restored by position, so a page that moved
@@ -358,6 +364,7 @@ Partial Public Class frmMain
                 ' Skips deletion while the index is negative.
                 If (mvarLastAnnotation >= 0) Then
                     GdViewer1.DeleteAnnotation(mvarLastAnnotation)
+                    mvarLastAnnotation = -1
                 End If
             Case Keys.Add
                 GdViewer1.ZoomIN()
