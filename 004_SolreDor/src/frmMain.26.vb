@@ -130,6 +130,7 @@ Partial Public Class frmMain
             Me.Cursor = Cursors.Default
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Sub AddFile2DocTree(ByVal inFile As String, ByVal renderThumbs As Boolean, ByVal inTree As TreeGX)
@@ -219,19 +220,33 @@ Partial Public Class frmMain
                             imregular.CopyToClipboard(imgDoc)
                             cCurrentBmp = New Bitmap(Clipboard.GetImage)
                             If CurrentDoc.DocPassword.Length > 0 Then
-                                Dim g As Graphics = Graphics.FromImage(cCurrentBmp)
-                                Dim cLock As New Bitmap(My.Resources._045_lock)
-                                g.DrawImage(cLock, 0, 6)
-                                cLock = Nothing
+                                Using g As Graphics = Graphics.FromImage(cCurrentBmp)
+                                    Using cLock As New Bitmap(My.Resources._045_lock)
+                                        g.DrawImage(cLock, 0, 6)
+                                    End Using
+                                End Using
                             End If
                             If MyPDF.GetBookmarkCount > 0 Then
-                                Dim gbk As Graphics = Graphics.FromImage(cCurrentBmp)
-                                Dim cMark As New Bitmap(My.Resources._32_bookmark)
-                                gbk.DrawImage(cMark, 0, 60)
-                                cMark = Nothing
+                                Using gbk As Graphics = Graphics.FromImage(cCurrentBmp)
+                                    Using cMark As New Bitmap(My.Resources._32_bookmark)
+                                        gbk.DrawImage(cMark, 0, 60)
+                                    End Using
+                                End Using
                             End If
+                            Clipboard.SetImage(cCurrentBmp)
                         End If
-                        imregular.SaveAsBMP(imgDoc, strImg)
+                        If IsNothing(cCurrentBmp) Then
+                            imregular.SaveAsBMP(imgDoc, strImg)
+                        Else
+                            ' A cache that can't be written (a read-only folder) leaves the node as it is.
+                            Try
+                                Using bmpFile As New FileStream(strImg, FileMode.Create)
+                                    cCurrentBmp.Save(bmpFile, ImageFormat.Bmp)
+                                End Using
+                            Catch ex As Exception
+                                WriteDebug("   thumbnail not cached: " & ex.Message, 1)
+                            End Try
+                        End If
                     End If
                 Else
 
@@ -242,8 +257,6 @@ Partial Public Class frmMain
                 End If
                 TotalFileSize += SizeofCurrent
                 TotalDocCOunt += 1
-                MyPDF.CloseDocument()
-                MyPDF.Dispose()
                 imregular.ReleaseGdPictureImage(imgDoc)
                 imregular.Dispose()
                 ' In this branch the counter is raised first, so entries for PDFs start at index
@@ -267,6 +280,8 @@ Partial Public Class frmMain
                 thisnode.Cells.Add(CellIcon)
                 thisnode.Cells.Add(Pgcell)
                 GetBookmarks(MyPDF, strFile, 0)
+                MyPDF.CloseDocument()
+                MyPDF.Dispose()
                 If renderThumbs Then PublishTreeDocument(strFile, TotalDocCOunt, strType)
 
                 DocParent.Nodes.Add(thisnode)
@@ -286,6 +301,7 @@ Partial Public Class frmMain
                 CellIcon.Images.Image = My.Resources._114_camera
 
                 MyPDF.NewPDF()
+                TotalDocCOunt += 1
 
                 If MyPDF.LoadFromFile(tmpFile, False) = GdPicture14.GdPictureStatus.OK Then
                     PgCount = MyPDF.GetPageCount
@@ -299,7 +315,6 @@ Partial Public Class frmMain
                     ' A failed image conversion still adds a node, counted as one page.
                     PgCount = 1
                 End If
-                TotalDocCOunt += 1
 
                 thisnode.Style = TreeGXDocs.Styles(1)
                 thisnode.DataKeyString = "|" & szF.ToString & "|" & dtModified.ToString & "|" & PgCount.ToString & "|" & TotalDocCOunt.ToString & "|image"
@@ -310,6 +325,9 @@ Partial Public Class frmMain
                 thisnode.Cells.Add(CellIcon)
                 thisnode.Cells.Add(Pgcell)
                 MyPDF.CloseDocument()
+                MyPDF.Dispose()
+                imregular.ReleaseGdPictureImage(imgDoc)
+                imregular.Dispose()
                 If renderThumbs Then PublishTreeDocument(tmpFile, TotalDocCOunt, "image")
 
                 DocParent.Nodes.Add(thisnode)
@@ -346,12 +364,15 @@ Partial Public Class frmMain
                     thisnode.Cells.Add(CellIcon)
                     thisnode.Cells.Add(Pgcell)
                     MyPDF.CloseDocument()
+                    imregular.ReleaseGdPictureImage(imgDoc)
                     If renderThumbs Then PublishTreeDocument(tmpFile, TotalDocCOunt, "text")
 
                     DocParent.Nodes.Add(thisnode)
 
                     Dc += 1
                 End If
+                MyPDF.Dispose()
+                imregular.Dispose()
 
             ElseIf strExt.ToLower.Contains("bmp") Then
 
@@ -359,6 +380,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
+            MsgBox("AddFile2DocTree:" & ex.Message & " on " & inFile)
             Exit Sub
         End Try
     End Sub
@@ -503,6 +525,7 @@ Partial Public Class frmMain
                 iPgCount = 1
             End If
 
+            mycontDoc.Dispose()
             SetupUI(True, True, True)
             TreeGXDocs.Refresh()
             tabMain.SelectedTab = TabItemPages2
@@ -590,6 +613,7 @@ Partial Public Class frmMain
             ' A plain Save skips the page-count check and the dialog, and writes straight to
             ' CurrentDoc.FileName.
             gdSaveToPDF(CurrentDoc.FileName, GDcurrentPDF, Me.ThumbPages2, False, 0)
+            DocumentChanged = False
             DesktopAlert.Show("Save Completed", ChrW(61445).ToString, eSymbolSet.Awesome, Color.Empty, eDesktopAlertColor.Default, eAlertPosition.BottomRight, 7, Me._RunningAlertId, AddressOf AlertClicked)
         End If
     End Sub
