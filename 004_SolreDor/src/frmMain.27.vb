@@ -414,6 +414,7 @@ Partial Public Class frmMain
             Me.Cursor = Cursors.Default
             btnPrivacyPage.Text = "Page" & vbCrLf & "1" & " of " & GdViewer1.PageCount.ToString
             GdViewer1.DisplayFirstPage()
+            selectedPage = 1
             btnPrivacyApproveAll.Enabled = True
 
             If IRServices.PageBarcodePositions(selectedPage) <> "" Then
@@ -445,10 +446,9 @@ Partial Public Class frmMain
                         ' Counts every checked box, including ones skipped below for a missing
                         ' label or pattern.
                         pbarSearch.Value += 1
-                        ' And evaluates both sides, so a checked box whose Tag is Nothing throws.
-                        ' The scan then stops at the message box, with the nodes added so far
-                        ' kept.
-                        If chkBX.AccessibleDescription.Length > 0 And chkBX.Tag.length > 0 Then
+                        ' A checked box whose Tag is Nothing is skipped like one with an empty
+                        ' pattern.
+                        If chkBX.AccessibleDescription.Length > 0 AndAlso chkBX.Tag IsNot Nothing AndAlso chkBX.Tag.length > 0 Then
                             chkBX.BackColor = Color.LightGreen
                             Application.DoEvents()
                             ' AccessibleDescription is the label and Tag is the pattern. The
