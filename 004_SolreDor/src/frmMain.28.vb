@@ -44,10 +44,9 @@ Partial Public Class frmMain
 
                     If chk.Checked Then
                         myLabel = New DevComponents.DotNetBar.LabelX
-                        ' Both values are read unconditionally because And does not short-circuit.
-                        ' A checked box with no description or tag throws, and that stops the
-                        ' whole scan at the Catch.
-                        If chk.AccessibleDescription.Length > 0 And chk.Tag.length > 0 Then
+                        ' A checked box with no description or tag is skipped, and the scan
+                        ' continues with the remaining boxes.
+                        If Not String.IsNullOrEmpty(chk.AccessibleDescription) AndAlso Not String.IsNullOrEmpty(Convert.ToString(chk.Tag)) Then
                             myLabel.BackColor = Color.LightGreen
                             pbarSearch.Value += 1
                             pbarSearch.Text = Microsoft.VisualBasic.Strings.Left(chk.Text, 15)
@@ -177,9 +176,9 @@ Partial Public Class frmMain
                             While GdViewer1.SearchText(iPage, SearchString, intItemCount, chkCaseSensitive.Checked, chkWholeWord.Checked, templeft, temptop, tempWidth, tempheight) = True
 
                                 AddRedactRegion(iPage, templeft, temptop, tempWidth, tempheight)
-                                intItemCount += 1
                                 HitCoordinates = templeft.ToString & "," & temptop.ToString & "," & tempWidth.ToString & "," & tempheight.ToString
                                 If IRSession.AuditDetails = True Then DBAddPrivacyDetails(strAuditConn, CurrentUser.EmailAddress, iType, "", iPage, intItemCount, HitCoordinates, CurrentDoc.FileName, CurrentDoc.GUIID)
+                                intItemCount += 1
                             End While
                         Next
 
@@ -197,9 +196,9 @@ Partial Public Class frmMain
                                 While GdViewer1.SearchText(iPage, searchBarcodes(jIndex), intItemCount, chkCaseSensitive.Checked, chkWholeWord.Checked, templeft, temptop, tempWidth, tempheight) = True
 
                                     AddRedactRegion(iPage, templeft, temptop, tempWidth, tempheight)
-                                    intItemCount += 1
                                     HitCoordinates = templeft.ToString & "," & temptop.ToString & "," & tempWidth.ToString & "," & tempheight.ToString
                                     If IRSession.AuditDetails = True Then DBAddPrivacyDetails(strAuditConn, CurrentUser.EmailAddress, iType, searchBarcodes(jIndex), iPage, intItemCount, HitCoordinates, CurrentDoc.FileName, CurrentDoc.GUIID)
+                                    intItemCount += 1
 
                                 End While
                             Next
@@ -236,7 +235,7 @@ Partial Public Class frmMain
                     newPageTag = Replace(newPageTag, "|ocr", "|redactedocr")
                     newPageTag = Replace(newPageTag, "|pdfocr", "|redactedocr")
                     newPageTag = Replace(newPageTag, "|pdfimage", "|redactedocr")
-                    ThumbPages2.SetItemTag(i - 1, newPageTag)
+                    ThumbPages2.SetItemTag(0, newPageTag)
                     CurrentDoc.CurrentPageTag = newPageTag
                 End If
                 'Regex Redaction
@@ -400,6 +399,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -565,8 +565,9 @@ Partial Public Class frmMain
             GdViewer1.SetZoomFitViewer()
 
         Catch ex As Exception
-            ' Errors are swallowed here, and the cursor is only restored.
+            ' The cursor is restored and the error is shown.
             Cursor = Cursors.Default
+            MsgBox(ex.Message)
         End Try
     End Sub
 
