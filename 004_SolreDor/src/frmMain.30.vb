@@ -13,8 +13,8 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     Private Sub SearchKeywordRedactions(ByVal intype As String, ByVal inpattern As String)
+        Dim objGdPictureDocument As New GdPicture14.GdPicturePDF
         Try
-            Dim objGdPictureDocument As New GdPicture14.GdPicturePDF
             Dim intStartPage As Integer
             Dim intEndPage As Integer
             If rbAllPages.Checked = True Then
@@ -28,6 +28,7 @@ Partial Public Class frmMain
                 intStartPage = selectedPage
                 intEndPage = selectedPage
                 pbarSearch.Visible = False
+                pbarSearch.Maximum = intEndPage + 1
             End If
             Dim strPageType As String
             If rbAllPages.Checked = True Then
@@ -74,7 +75,6 @@ Partial Public Class frmMain
                         GdViewer1.DisplayFromGdPicturePDF(GDcurrentPDF)
                         GdViewer1.DisplayPage(I)
                         objGdPictureDocument.CloseDocument()
-                        _gdPictureImaging.ReleaseGdPictureImage(gdImageID)
                         ' The leading pipe keeps "|image" from matching inside "|pdfimage".
                         ' Retagging as "ocr" means a later search goes through SearchRegex instead
                         ' of OCRing the page again.
@@ -96,6 +96,8 @@ Partial Public Class frmMain
         Catch ex As Exception
             ' Any exception ends the loop, so the remaining pages are not searched.
             MsgBox("btnSearch Click: " & ex.Message)
+        Finally
+            objGdPictureDocument.Dispose()
         End Try
     End Sub
 
@@ -145,7 +147,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub ComboBoxEx1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles comboRegex.SelectedIndexChanged
-        lblSearchResults.Text = "Search Results " & comboRegex.SelectedText
+        lblSearchResults.Text = "Search Results " & comboRegex.GetItemText(comboRegex.SelectedItem)
     End Sub
     Private Sub cmbPrivacyWorkflow_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPrivacyWorkflow.SelectedIndexChanged
         ' Changing the workflow refills both pattern lists and rebuilds the identity settings for
@@ -157,8 +159,8 @@ Partial Public Class frmMain
     Private Sub btnPageRotate2_Click(sender As Object, e As EventArgs) Handles btnPageRotate2.Click, btnPageRotate.Click
         Try
             ' Remembers which pages were selected so the selection can be restored after the
-            ' thumbnails are reloaded. It holds indices 0 to 1000, that is 1001 pages.
-            Dim structureSelectState(1000) As Boolean
+            ' thumbnails are reloaded. It holds one entry for each thumbnail.
+            Dim structureSelectState(ThumbPages2.ItemCount) As Boolean
             ' Rotate pdf page
             For I = 1 To ThumbPages2.ItemCount
                 If ThumbPages2.GetItemSelectState(I - 1) Then
@@ -179,6 +181,7 @@ Partial Public Class frmMain
                 End If
             Next
         Catch ex As Exception
+            MsgBox("PageRotate " & ex.Message)
         End Try
     End Sub
     Private Sub btnPageAnnotate_Click(sender As Object, e As EventArgs) Handles btnPageAnnotate.Click, btnPageEdit2.Click
@@ -197,6 +200,9 @@ Partial Public Class frmMain
             GdViewer1.SetZoomHeightViewer()
             GdViewer1.Focus()
         Catch ex As Exception
+            btnPageAnnotate.Enabled = True
+            btnPageEdit2.Enabled = True
+            MsgBox("PageAnnotate " & ex.Message)
         End Try
     End Sub
 
@@ -335,6 +341,7 @@ Partial Public Class frmMain
             btnPrivacyPage.Refresh()
             btnQualityPage.Refresh()
         Catch ex As Exception
+            MsgBox("PreviousPage " & ex.Message)
         End Try
 
     End Sub
@@ -380,7 +387,7 @@ Partial Public Class frmMain
                     btnPrivacyNext.Enabled = True
                 End If
             Else
-                btnPrivacyNext.Enabled = True
+                btnPrivacyNext.Enabled = False
                 btnPrivacyPrevious.Enabled = True
 
 
@@ -414,6 +421,7 @@ Partial Public Class frmMain
             btnPrivacyPage.Refresh()
             btnQualityPage.Refresh()
         Catch ex As Exception
+            MsgBox("NextPage " & ex.Message)
         End Try
     End Sub
 
