@@ -153,7 +153,11 @@ Partial Public Class frmMain
                                 If strResults.ToLower = "barcodes" And FindPage = i.ToString Then
                                     barcolPosition = lstSearchResults.Items(j).SubItems(4).Text
                                     'This burns the text under the barcode
-                                    RedactBarcodeText(FindTex, end_Page)
+                                    Dim bcOccurrence As Integer = 1
+                                    While GdViewer1.SearchText(i, lstSearchResults.Items(j).Text, bcOccurrence, chkCaseSensitive.Checked, chkWholeWord.Checked, minXbc, minYbc, MaxXbc, maxYbc)
+                                        AddRedactRegion(i, minXbc, minYbc, MaxXbc, maxYbc)
+                                        bcOccurrence = bcOccurrence + 1
+                                    End While
                                     'This redacts the barcode
                                     RedactBarcodeRegion(barcolPosition, i, 5)
 
@@ -177,14 +181,15 @@ Partial Public Class frmMain
                         ' With All pages chosen, every result is searched on every page in the
                         ' range, whatever page it was found on.
                         If FindPage = i.ToString Or rbAllPages.Checked = True Then
-                            matchingResults = 0
+                            Dim occurrence As Integer = 1
 
                             If Not IsBarcodes.ToLower.Contains("barcodes") Then
                                 ' SearchText returns the bounding box of the occurrence numbered
-                                ' matchingResults. It returns False once there are no more, which
+                                ' occurrence. It returns False once there are no more, which
                                 ' ends the loop.
-                                While GdViewer1.SearchText(i, searchText, matchingResults, chkCaseSensitive.Checked, chkWholeWord.Checked, minX, minY, MaxX, MaxY)
+                                While GdViewer1.SearchText(i, searchText, occurrence, chkCaseSensitive.Checked, chkWholeWord.Checked, minX, minY, MaxX, MaxY)
                                     AddRedactRegion(i, minX, minY, MaxX, MaxY)
+                                    occurrence = occurrence + 1
                                     matchingResults = matchingResults + 1
                                 End While
                             End If
@@ -444,9 +449,9 @@ Partial Public Class frmMain
 #Region "rotate function"
     Private Sub btnPageViewRotate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnPageViewRotate.Click
         Try
-            ' Page 1 is displayed first, so the 90° clockwise turn applies to page 1 whichever
-            ' page was showing. GetStat reports the status of the call that failed.
-            Dim status As GdPictureStatus = GdViewer1.DisplayPage(1)
+            ' The current page is displayed first, so the 90° clockwise turn applies to the page
+            ' that was showing. GetStat reports the status of the call that failed.
+            Dim status As GdPictureStatus = GdViewer1.DisplayPage(GdViewer1.CurrentPage)
             If status = GdPictureStatus.OK Then
                 Dim rotation As RotateFlipType = RotateFlipType.Rotate90FlipNone
 
@@ -470,7 +475,7 @@ Partial Public Class frmMain
         Try
             ' This behaves the same as the page-view rotate button, for the privacy and quality
             ' rotate buttons.
-            Dim status As GdPictureStatus = GdViewer1.DisplayPage(1)
+            Dim status As GdPictureStatus = GdViewer1.DisplayPage(GdViewer1.CurrentPage)
             If status = GdPictureStatus.OK Then
                 Dim rotation As RotateFlipType = RotateFlipType.Rotate90FlipNone
 
