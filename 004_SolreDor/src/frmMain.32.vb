@@ -16,6 +16,9 @@ Imports SolreDor.EldaDorLib
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
+    Private m_splitTifPath As String = ""
+    Private m_splitPageCount As Integer
+
 
 
 #Region "Scanning Routines"
@@ -41,7 +44,7 @@ Partial Public Class frmMain
                 ext = Temp_Path() & Path.GetFileNameWithoutExtension(strRet) & ".pdf"
                 CurrentDoc.DocPassword = ""
                 CurrentDoc.BOokMarkCount = 0
-                MyLastFolder = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
+                If OpenFileDialog1.FileName <> "" Then MyLastFolder = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
 
 
                 'Insert image into flex doc as a new document
@@ -191,7 +194,14 @@ Partial Public Class frmMain
                     End If
                     ' An image ID of 0 means the transfer produced nothing. The whole scan is
                     ' abandoned.
-                    If gImage = 0 Then Return ""
+                    If gImage = 0 Then
+                        If iPages > 0 Then
+                            _gdPictureImaging.TiffCloseMultiPageFile(pgImage)
+                            _gdPictureImaging.ReleaseGdPictureImage(pgImage)
+                            If m_currentImage = pgImage Then m_currentImage = 0
+                        End If
+                        Return ""
+                    End If
 
                     'Test the number of pages being scanned against pages to accept before deciding to save it...
                     iPages = iPages + 1
@@ -230,6 +240,9 @@ Partial Public Class frmMain
                                 Dim pixelRatio = totalWhitePixels / totalBlackPixels
                                 If pixelRatio < ScannerProps.BlankPageSize Then
                                     _gdPictureImaging.TiffSaveAsMultiPageFile(pgImage, DestinationFile)
+                                Else
+                                    iPages = 0
+                                    _gdPictureImaging.ReleaseGdPictureImage(pgImage)
                                 End If
                             Else
                                 _gdPictureImaging.TiffSaveAsMultiPageFile(pgImage, DestinationFile)
@@ -239,6 +252,7 @@ Partial Public Class frmMain
                         'Append to the multi-page image document
                         If ScannerProps.Mode = "grey" Or ScannerProps.Mode = "gray" Then
                             _gdPictureImaging.TiffAddToMultiPageFile(pgImage, gImage)
+                            _gdPictureImaging.ReleaseGdPictureImage(gImage)
 
                         ElseIf ScannerProps.Mode = "color" Then
                             If ScannerProps.Format = "jpg" Then
@@ -247,12 +261,14 @@ Partial Public Class frmMain
                                 _gdPictureImaging.TiffAddToMultiPageFile(pgImage, gImage)
 
                             End If
+                            _gdPictureImaging.ReleaseGdPictureImage(gImage)
 
                         ElseIf ScannerProps.Mode = "rollback" Then
 
                             _gdPictureImaging.SaveAsJPEG(gImage, RollbackBasepath & "-pg" & iPages & ".jpg")
                             _gdPictureImaging.ConvertTo1Bpp(gImage)
                             _gdPictureImaging.TiffAppendPageFromGdPictureImage(pgImage, gImage)
+                            _gdPictureImaging.ReleaseGdPictureImage(gImage)
                         Else
                             If ScannerProps.RemoveBlankPages Then
                                 Dim colorWhite As Color = Color.White
@@ -282,6 +298,7 @@ Partial Public Class frmMain
 
         Else
             popupWarning("Scanner is not online")
+            Return ""
         End If
 
         ' After a TWAIN error the open multipage file and the source are closed before reporting.
@@ -455,7 +472,11 @@ Partial Public Class frmMain
                     ' and OCR zones.
                     autoDetectPageCount = IRServices.ConvertPDF2TIF(strPDFPath, strTifPath, True, tsProgressBar, lblPanelProgress)
                 End If
-
+                m_splitTifPath = strTifPath
+                m_splitPageCount = autoDetectPageCount
+            Else
+                strTifPath = m_splitTifPath
+                autoDetectPageCount = m_splitPageCount
             End If
 
 
@@ -504,6 +525,9 @@ Partial Public Class frmMain
             Me.Cursor = Cursors.Default
         Catch ex As Exception
             Me.Cursor = Cursors.Default
+            panelProgress.Visible = False
+            CPBarcodes.IsRunning = False
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -573,6 +597,7 @@ Partial Public Class frmMain
                     'Mutliple confidences should be reported for document types with a score of 65% or higher. Other possible matches
                     'would be stored in a variable representing the second confidence level (between 65% and the highest confidence)
                     Dim templateCount As Integer = _gdPictureImaging.ADRGetTemplateCount
+                    If templateCount >= arrConfidence.Length Then ReDim Preserve arrConfidence(templateCount)
                     Dim iTemplates As Integer
                     ' Every loaded template is scored against the same page. The highest score,
                     ' not the first closer template, decides the document type recorded for the
