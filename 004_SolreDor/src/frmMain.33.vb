@@ -82,13 +82,14 @@ Partial Public Class frmMain
 
                 'Generate Split Structure
                 'Current first page of doc
-                Me.GDcurrentPDF.SelectPage(p)
+                Me.GDcurrentPDF.SelectPage(myDocs(p).StartPage)
 
                 ' Create thumbnail for current page
                 tmpImageIndex = Me.GDcurrentPDF.CreateThumbnailHQ(100, 130, Color.Wheat)
                 ' The thumbnail reaches the node through the system clipboard, so whatever the
                 ' clipboard held is replaced.
                 _gdPictureImaging.CopyToClipboard(tmpImageIndex)
+                _gdPictureImaging.ReleaseGdPictureImage(tmpImageIndex)
 
 
                 thumbDoc = New DevComponents.Tree.Node
@@ -121,6 +122,9 @@ Partial Public Class frmMain
             CPBarcodes.IsRunning = False
             Me.TreeGXSplit.Nodes(0).Expand()
         Catch ex As Exception
+            WriteLog("RegenFileClassification:" & ex.Message, 1)
+            panelProgress.Visible = False
+            CPBarcodes.IsRunning = False
         End Try
     End Sub
 
@@ -213,6 +217,7 @@ Partial Public Class frmMain
                     ' This uses the same clipboard hand-off, which also replaces the clipboard
                     ' contents.
                     Me._gdPictureImaging.CopyToClipboard(tmpImageIndex)
+                    Me._gdPictureImaging.ReleaseGdPictureImage(tmpImageIndex)
                     thumbDoc = New Node
                     thumbDoc.Text = dataValue
 
@@ -294,6 +299,7 @@ Partial Public Class frmMain
                 DevComponents.DotNetBar.Controls.DesktopAlert.Show(gdSaveDocSPlitsToPDF(TreeGXSplit, GDcurrentPDF, False, 0).ToString & " Files saved to " & MiningProps.DestinationFolder & ".", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, DevComponents.DotNetBar.Controls.eDesktopAlertColor.Green, DevComponents.DotNetBar.Controls.eAlertPosition.TopRight, 7, _RunningAlertId, AddressOf AlertClicked)
             End If
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -361,7 +367,7 @@ Partial Public Class frmMain
 
                     'Add separation barcode to PDF
                     Dim codeSize As Integer = bValue.Length
-                    GDcurrentPDF.DrawBarcodeQrCode(bValue, BarcodeQREncodingMode.BarcodeQREncodingModeNumeric, BarcodeQRErrorCorrectionLevel.BarcodeQRErrorCorrectionLevelH, 0, 2, 650, 50, Color.DarkBlue)
+                    GDcurrentPDF.DrawBarcodeQrCode(bValue, BarcodeQREncodingMode.BarcodeQREncodingModeByte, BarcodeQRErrorCorrectionLevel.BarcodeQRErrorCorrectionLevelH, 0, 2, 650, 50, Color.DarkBlue)
 
                 End If
             Next
@@ -476,6 +482,8 @@ Partial Public Class frmMain
                     If noiseLevel < 0.003 Then
                         outX = x / pageW
                         outY = y / pageh
+                        gdImaging.ReleaseGdPictureImage(tmpClone)
+                        gdImaging.ReleaseGdPictureImage(tmpGDimage)
                         Return True
                     Else
                         If noiseLevel < minNoise Then
@@ -685,6 +693,8 @@ Partial Public Class frmMain
 
             Dim addForm As New frmCloudStorage(tmpCloudIndex, tmpName, tmpType, tmpConnString, tmpUser, tmpPass, tmpPort, tmpDomain)
             addForm.ShowDialog()
+
+            dbFillLVwithCloudStorage(lvCloudStorage, indexConnString)
 
             btnCloudEdit.Enabled = False
             btnCloudDelete.Enabled = False

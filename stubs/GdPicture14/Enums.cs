@@ -3,7 +3,7 @@ namespace GdPicture14
 {
     public enum GdPictureStatus { OK = 0, GenericError = 1, InvalidBookmarkId = 2, PropertyNotFound = 3, TwainError = 4 }
     public enum Barcode1DWriterType { }
-    public enum BarcodeQREncodingMode { BarcodeQREncodingModeNumeric = 1 }
+    public enum BarcodeQREncodingMode { BarcodeQREncodingModeNumeric = 1, BarcodeQREncodingModeByte = 2 }
     public enum BarcodeQRErrorCorrectionLevel { BarcodeQRErrorCorrectionLevelH = 3 }
     public enum DespeckleType { DespeckleWhite = 1, RemoveRectangularSpecks = 2, TypeTextBlock = 3 }
     public enum DocumentFormat { DocumentFormatPDF = 1, DocumentFormatTIFF = 2, DocumentFormatDOCX = 3 }
