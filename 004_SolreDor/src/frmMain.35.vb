@@ -137,6 +137,8 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             Cursor = Cursors.Default
+            WriteLog("Load Search UI: " & ex.ToString, 1)
+            popupWarning(ex.Message)
         End Try
     End Sub
 
@@ -290,6 +292,7 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             WriteLog("Index Document: " & ex.ToString, 1)
+            popupWarning("Indexing error: " & ex.Message)
 
         End Try
 
@@ -337,9 +340,11 @@ Partial Public Class frmMain
                 strSQL = "Select TOP " & Me.numSearchSize.Value.ToString & "  * from Documents  WHERE " & qData & " ORDER BY TITLE ;"
                 strSQLCount = "Select Count(*) FROM Documents WHERE  " & qData & ";"
             ElseIf IndexProps.IndexDBType.ToLower = "sharepoint" Then
+                Cursor = Cursors.Default
                 MsgBox("Sharepoint not implemeneted yet")
                 Exit Sub
             Else
+                Cursor = Cursors.Default
                 MsgBox("unknown index DBTYPE: " & IndexProps.IndexDBType)
                 Exit Sub
             End If
@@ -371,7 +376,7 @@ Partial Public Class frmMain
                 strFileName = dr.Item("FilePath")
                 titleVal = ""
                 If IndexProps.DocBasePath <> "" Then
-                    strFileName = IndexProps.DocBasePath & strFileName
+                    strFileName = IndexProps.DocBasePath & "\" & strFileName
                 End If
                 AddFile2DocTree(strFileName, False, Me.treeGXResults)
                 Me.treeGXResults.Nodes(0).Nodes(row).DataKeyString = ""
