@@ -54,7 +54,7 @@ Partial Public Class frmMain
             Dim level02 As Bitmap
             Dim st As Bitmap
 
-            ClearIndexProps()
+            If Not chkPreserveProperties.Checked Then ClearIndexProps()
             cNodeCount = CompTree.Nodes.Item(0).Nodes.Count
             myimage = New DevComponents.Tree.Cell
             ' An empty tree returns here, before the node lookup below can index past the end.
@@ -179,6 +179,7 @@ Partial Public Class frmMain
 
                 CurrentDoc.IsBarcodeExtracted = False
                 If MiningProps.BarcodeMining = True Then
+                    If m_currentImage <> 0 AndAlso m_currentImage <> mvarrenderpage Then _gdPictureImaging.ReleaseGdPictureImage(m_currentImage)
                     If strExt = ".pdf" Then
                         Status = GDcurrentPDF.SelectPage(lPageStart)
                         If Not Status = GdPictureStatus.OK Then MsgBox(Status.ToString)
@@ -246,6 +247,7 @@ Partial Public Class frmMain
             End If
             Me.Cursor = System.Windows.Forms.Cursors.Default
         Catch ex As System.Exception
+            WriteLog("LoadNextFile: " & ex.ToString, 1)
             Me.Cursor = System.Windows.Forms.Cursors.Default
         End Try
     End Sub
@@ -342,8 +344,9 @@ Partial Public Class frmMain
                         If sourcePDF.IsEncrypted = True Then
                             'if the WebLoadPassword has no length. meaning we can't get it from the web. then we show the dialog to get the pwd
                             If CurrentDoc.DocPassword.Length = 0 Then
-                                If GetPassword3Tries(GDcurrentPDF) = True Then
+                                If GetPassword3Tries(sourcePDF) = True Then
                                 Else
+                                    If isCurrentPDF = False Then sourcePDF.Dispose()
                                     Return False 'get password dialog loops up to 3 times.
                                 End If
                             Else 'we have a doc pwd, use it to do our decrypt
@@ -370,6 +373,10 @@ Partial Public Class frmMain
 
                         If isCurrentPDF = False Then GetBookmarks(sourcePDF, strfilename, lpagecount)
 
+                    End If
+                    If isCurrentPDF = False Then
+                        sourcePDF.CloseDocument()
+                        sourcePDF.Dispose()
                     End If
                 End If
 
