@@ -87,7 +87,7 @@ Partial Public Class frmMain
                 popupWarning("Please select an Search Filter to edit.")
             End If
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -196,7 +196,7 @@ Partial Public Class frmMain
                     PageChanged = False
                     DocumentChanged = False
 
-                    If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized And 0 Then
+                    If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized Then
                         gdSaveToPDF(ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf", GDcurrentPDF, ThumbPages2, False, 0)
                         DesktopAlert.Show("EldaDor Save Completed.", Char.ConvertFromUtf32(&HF005), , , , eAlertPosition.BottomRight, , _RunningAlertId, AddressOf AlertClicked)
                         DocumentChanged = False
@@ -227,6 +227,7 @@ Partial Public Class frmMain
             End If
             btnPrivacyMergeAnnotation.Enabled = False
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -243,7 +244,7 @@ Partial Public Class frmMain
                     reloadPDFandThumbTags()
                     PageChanged = False
                     DocumentChanged = False
-                    If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized And 0 Then
+                    If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized Then
                         gdSaveToPDF(ProjectFolder & "\" & CurrentUser.CurrentProject & ".pdf", GDcurrentPDF, ThumbPages2, False, 0)
                         DesktopAlert.Show("EldaDor Save Completed.", Char.ConvertFromUtf32(&HF005), , , , eAlertPosition.BottomRight, , _RunningAlertId, AddressOf AlertClicked)
                         DocumentChanged = False
@@ -314,21 +315,19 @@ Partial Public Class frmMain
                 End If
                 If GDcurrentPDF.GetPageCount > 0 And CurrentUser.Authorized = True Then
                     'If a path does not exist, create the path
-                    If Not Directory.Exists(Path.GetDirectoryName(Destfolder)) Then
-                        Directory.CreateDirectory(Path.GetDirectoryName(Destfolder))
+                    If Not Directory.Exists(Destfolder) Then
+                        Directory.CreateDirectory(Destfolder)
                     End If
 
                     ' The redacted document is written back over the working file before the copy
                     ' step, so the destination receives the burned version.
                     gdSaveToPDF(CurrentDoc.OriginalFile, GDcurrentPDF, ThumbPages2, False, 0)
                     DocumentChanged = False
-                    DBUpdateQCStatus(strReleaseNodeID, "Completed", "")
                     DesktopAlert.Show("Redacted File Saved as " & Path.GetFileName(CurrentDoc.OriginalFile) & ".", Char.ConvertFromUtf32(&HF005), , , , eAlertPosition.BottomRight, , _RunningAlertId, AddressOf AlertClicked)
                 End If
             Else
                 DesktopAlert.Show("Redacted File released as " & Path.GetFileName(CurrentDoc.OriginalFile) & ".", Char.ConvertFromUtf32(&HF005), , , , eAlertPosition.BottomRight, , _RunningAlertId, AddressOf AlertClicked)
                 DocumentChanged = False
-                DBUpdateQCStatus(strReleaseNodeID, "Completed", "")
             End If
             ' Destfolder now holds the full target file path, not the folder.
             Destfolder = Destfolder & "\" & Path.GetFileName(CurrentDoc.OriginalFile)
@@ -344,6 +343,7 @@ Partial Public Class frmMain
 
             ' The destination path and Completed status are recorded only after the copy succeeds;
             ' a failed copy jumps to the catch first.
+            DBUpdateQCStatus(strReleaseNodeID, "Completed", "")
             DBUpdateQCDest(strReleaseNodeID, Destfolder)
             DBUpdateDocumentStatus(strReleaseNodeID, "Completed", "", 0)
 
@@ -426,8 +426,9 @@ Partial Public Class frmMain
                     numPageCurrent = currentAnnotation.Tag
                 End If
 
-                ' Every annotation is cast to a rectangle, so a different annotation kind raises
-                ' an exception and ends the loop.
+                ' Only rectangles are redactions. Other annotation kinds are burned with the rest
+                ' below.
+                If Not TypeOf currentAnnotation Is GdPicture14.Annotations.AnnotationRectangle Then Continue For
                 currentRedact = CType(currentAnnotation, GdPicture14.Annotations.AnnotationRectangle)
                 Debug.WriteLine("Redact:" & currentRedact.Left.ToString & ":" & currentRedact.Top.ToString & ":" & currentRedact.Width.ToString & ":" & currentRedact.Height.ToString & ":" & currentRedact.FillColor.ToString)
 
@@ -479,7 +480,7 @@ Partial Public Class frmMain
                         ' readable and is not removed.
                         GDcurrentPDF.SetFillAlpha(75)
                         GDcurrentPDF.SetFillColor(Color.Gold)
-                        GDcurrentPDF.DrawRectangle(currentRedact.Left, currentRedact.Top, currentRedact.Width, currentRedact.Height, True, False)
+                        GDcurrentPDF.DrawRectangle(pdfPageL, pdfPageT, pdfPageW, pdfPageH, True, False)
                 End Select
 
 
@@ -490,6 +491,7 @@ Partial Public Class frmMain
             GdViewer1.BurnAnnotationsToPage(True)
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Private Sub ConvertImageToPDFCoordinates(ByVal inImage As String, ByVal inpage As Integer, ByVal inL As Single, ByVal inT As Single, ByVal inW As Single, ByVal inH As Single, ByRef outl As Double, ByRef outt As Double, ByRef outw As Double, ByRef outh As Double)
