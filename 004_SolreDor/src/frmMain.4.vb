@@ -659,7 +659,7 @@ Partial Public Class frmMain
             txtTargetTableName.Text = IndexProps.indexTableName
 
         Catch ex As Exception
-
+            WriteLog("LoadAppSettingsUI: " & ex.Message, 1)
         End Try
     End Sub
 End Class
