@@ -50,7 +50,7 @@ Public Class frmSearchFilter
                 End If
             End If
         Catch ex As Exception
-
+            MsgBox("Problem saving " & Me.txtSearchString.Text & " into Search Filter table." & vbCrLf & ex.Message)
         End Try
     End Sub
 End Class
