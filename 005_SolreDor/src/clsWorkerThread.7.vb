@@ -268,7 +268,7 @@ Partial Public Class clsWorkerThread
 
             iBarcodeCounter = ReadBarcodes(strType_primary, iPageNumber, iCount)
             iCount = tmpDoc.PageCount
-            For iPageNumber = 1 To iCount
+            For iPageNumber = 2 To iCount
                 If threadPages(iPageNumber).BarcodePositions <> "" Then
                     ' Several barcode boxes on one page are joined with "|"; each part is one
                     ' "l,t,w,h" box.
@@ -415,6 +415,8 @@ Partial Public Class clsWorkerThread
             End If
             pdfGDWFile.SetMeasurementUnit(GdPicture14.PdfMeasurementUnit.PdfMeasurementUnitInch)
             pdfGDWFile.SetOrigin(GdPicture14.PdfOrigin.PdfOriginTopLeft)
+            pdfGDDestFile.SetMeasurementUnit(GdPicture14.PdfMeasurementUnit.PdfMeasurementUnitInch)
+            pdfGDDestFile.SetOrigin(GdPicture14.PdfOrigin.PdfOriginTopLeft)
             ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             For wfcount As Integer = 0 To wfDataSet.Tables(0).Rows.Count - 1
                 rowCur = wfDataSet.Tables(0).Rows(wfcount)
@@ -434,7 +436,7 @@ Partial Public Class clsWorkerThread
                 ' Patterns whose name starts with "barcode" skip the regex search, and the pattern
                 ' name is passed on as the redaction type.
                 If strPatternname.ToLower.StartsWith("barcode") Then
-                    regHitCount = RedactBarcodes(inDoc, pdfGDWFile, sMask, strPatternname)
+                    regHitCount = RedactBarcodes(inDoc, If(inDocType.ToLower = "image", pdfGDDestFile, pdfGDWFile), sMask, strPatternname)
                     CumIfractions += regHitCount
                     If regHitCount > 0 Then
                         audittext &= regHitCount.ToString & " " & strPatternname & "|"
@@ -521,7 +523,7 @@ Partial Public Class clsWorkerThread
                                         regx.SubItems.Add(regHitCount.ToString)
 
                                         lvInfractions.Items.Add(regx)
-                                        iAction = 0
+                                        iAction = 1
                                         While pdfGDWFile.SearchText(CStr(regx.Tag), iAction, False, True, True, x1, y1, x2, y2)
                                             If sType.ToLower.Contains("redact") Then
                                                 ' When a replacement value is configured, the match
@@ -564,7 +566,7 @@ Partial Public Class clsWorkerThread
                 If inDocType.ToLower = "image" Then
                     pdfGDDestFile.SaveToFile(strdestfile)
                 Else
-                    pdfGDWFile.SaveToFile(strdestfile)
+                    gdstat = pdfGDWFile.SaveToFile(strdestfile)
                     pdfGDWFile.CloseDocument()
                 End If
 
@@ -597,7 +599,7 @@ Partial Public Class clsWorkerThread
                 End If
                 ' With no hits, the working file is saved, which for image documents is the OCR'd
                 ' copy.
-                pdfGDWFile.SaveToFile(strdestfile)
+                gdstat = pdfGDWFile.SaveToFile(strdestfile)
                 pdfGDWFile.CloseDocument()
                 Dim strmsg As String = "No Privacy Infractions found on " & strdestfile
                 NotifyStatus("   " & strmsg)
@@ -612,8 +614,8 @@ Partial Public Class clsWorkerThread
                 DeleteSourceFile(inDoc)
             End If
 
-            ' GetStat reports the last call made on pdfGDWFile.
-            gdstat = pdfGDWFile.GetStat()
+            ' A failed save of pdfGDWFile is reported; otherwise GetStat reports its last call.
+            If gdstat = GdPicture14.GdPictureStatus.OK Then gdstat = pdfGDWFile.GetStat()
             If gdstat <> GdPicture14.GdPictureStatus.OK Then
                 DBAddException(strGUID, "ProcessWorkflow", "Saving File", gdstat.ToString)
             End If
@@ -633,6 +635,8 @@ Partial Public Class clsWorkerThread
 
             ' Status updates already written before the error stay in place.
             NotifyError("ProcessWorkflows: " & exp.Message)
+            If pdfGDWFile IsNot Nothing Then pdfGDWFile.CloseDocument()
+            If pdfGDDestFile IsNot Nothing Then pdfGDDestFile.CloseDocument()
             Return False
         End Try
 
