@@ -270,7 +270,7 @@ Partial Public Class clsWorkerThread
                     ' This path is relative to inpath. With relpath "a\b" and file "x.tif" this
                     ' gives "a\b\x.tif", and outFile becomes "a\b\x.pdf".
                     curFile.infilename = System.IO.Path.Combine(relpath, file.Name)
-                    curFile.sourcefile = System.IO.Path.Combine(inpath, file.Name)
+                    curFile.sourcefile = System.IO.Path.Combine(inpath, relpath, file.Name)
                     curFile.GUIID = System.Guid.NewGuid.ToString
                     ' A fresh GUID per file keeps temp thumbnail and image names apart, even for
                     ' equal file names in different folders.
