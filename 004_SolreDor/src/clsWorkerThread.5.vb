@@ -112,9 +112,9 @@ Partial Public Class clsWorkerThread
 
                     End If
                     startPage = 0
-                    EndPage = i + DocTypePropsArray(_ThreadId).SplitCount
+                    EndPage = i + 1
                 Else
-                    EndPage = i
+                    EndPage = i - startPage + 1
                 End If
             Next
             inConfidence = threadPages(EndPage).Confidence
@@ -141,15 +141,15 @@ Partial Public Class clsWorkerThread
         Optional blnRejectFile As Boolean = False) As Boolean
         'Parameters: Input Document, start page, end page
         'Returns true if the file is saved, sent to QA or has no pages to store
+        Dim gdfile As New GdPicturePDF
+        Dim loadedfile As New GdPicturePDF
+        Dim gdimage As New GdPictureImaging
+        Dim sdoc As New GdPicturePDF
         Try
             Dim outPDFName As String = ""
-            Dim gdfile As New GdPicturePDF
             Dim pdfstatus As GdPictureStatus
-            Dim loadedfile As New GdPicturePDF
-            Dim gdimage As New GdPictureImaging
             Dim newfile As String = System.Guid.NewGuid.ToString + ".pdf"
             Dim tmpfilename As String = Temp_Path() & newfile
-            Dim sdoc As New GdPicturePDF
             ' The page range is inclusive, so pages 4 to 6 give 3. One is taken off when the
             ' separator page is removed, and in SplitEveryN mode SplitCount replaces the result
             ' below.
@@ -395,6 +395,11 @@ Partial Public Class clsWorkerThread
 
             NotifyError("  SavetPDF " & ex.Message)
             Return False
+        Finally
+            sdoc.Dispose()
+            loadedfile.Dispose()
+            gdimage.Dispose()
+            gdfile.Dispose()
         End Try
     End Function
 
