@@ -127,26 +127,30 @@ Partial Public Class clsWorkerThread
                 Thread.Sleep(500)
                 If MiningProps(_ThreadId).SearchablePDF Then
                     WriteThreadLog("ReleaseFile:OCRING " & infile, 3)
+                    If threadGDPDF(_ThreadId) IsNot Nothing Then threadGDPDF(_ThreadId).Dispose()
                     threadGDPDF(_ThreadId) = New GdPicture14.GdPicturePDF
                     threadGDPDF(_ThreadId).LoadFromFile(infile, True)
-                    Dim ocrOut As String = ""
-                    OutputFile = Temp_Path() & inDoc.GUIID.ToString & "OCR.pdf"
-                    NotifyProgress("OCRing")
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
-                    AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
-                    If GDTessOCRPages(threadGDPDF(_ThreadId), ocrOut) Then
-                        If Not Directory.Exists(Path.GetDirectoryName(outDestPath)) Then
-                            Directory.CreateDirectory(outDestPath)
+                    Try
+                        Dim ocrOut As String = ""
+                        OutputFile = Temp_Path() & inDoc.GUIID.ToString & "OCR.pdf"
+                        NotifyProgress("OCRing")
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
+                        AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
+                        If GDTessOCRPages(threadGDPDF(_ThreadId), ocrOut) Then
+                            If Not Directory.Exists(Path.GetDirectoryName(outDestPath)) Then
+                                Directory.CreateDirectory(Path.GetDirectoryName(outDestPath))
+                            End If
+                            threadGDPDF(_ThreadId).SaveToFile(OutputFile)
+                            WriteThreadLog("ReleaseFile: OCRSaved as " & OutputFile, 3)
+                            _gdPictureOcr(_ThreadId).ReleaseOCRResults()
+                            infile = OutputFile
+                        Else
+                            DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", ocrOut)
                         End If
-                        threadGDPDF(_ThreadId).SaveToFile(OutputFile)
-                        WriteThreadLog("ReleaseFile: OCRSaved as " & OutputFile, 3)
-                        _gdPictureOcr(_ThreadId).ReleaseOCRResults()
-                        infile = OutputFile
-                    Else
-                        DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", ocrOut)
-                    End If
-                    threadGDPDF(_ThreadId).CloseDocument()
+                    Finally
+                        threadGDPDF(_ThreadId).CloseDocument()
+                    End Try
 
                 End If
 
@@ -409,6 +413,8 @@ Partial Public Class clsWorkerThread
             File.Move(ocrOut(_ThreadId), infile)
             Return True
         Catch ex As Exception
+            WriteThreadLog("PerformPDFEnhancements:" & ex.Message, 3)
+            threadGDPDF(_ThreadId).CloseDocument()
             Return False
         End Try
 
