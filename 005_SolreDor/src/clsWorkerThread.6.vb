@@ -179,30 +179,33 @@ Partial Public Class clsWorkerThread
                 '----------------------Perform OCR Operation--------------------' 
                 If MiningProps(_ThreadId).SearchablePDF = True Then
                     WriteThreadLog("   ReleaseFile:OCRING " & infile, 3)
+                    If threadGDPDF(_ThreadId) IsNot Nothing Then threadGDPDF(_ThreadId).Dispose()
                     threadGDPDF(_ThreadId) = New GdPicturePDF
                     threadGDPDF(_ThreadId).LoadFromFile(infile, True)
-                    Dim OCRErrors As String = ""
-                    Dim OCRPath As String = Temp_Path() & inDoc.GUIID.ToString() & "OCR.pdf"
+                    Try
+                        Dim OCRErrors As String = ""
+                        Dim OCRPath As String = Temp_Path() & inDoc.GUIID.ToString() & "OCR.pdf"
 
-                    NotifyProgress("OCRing")
+                        NotifyProgress("OCRing")
 
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
-                    AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
-                    If GDTessOCRPages(threadGDPDF(_ThreadId), OCRErrors) = True Then
-                        If Not Directory.Exists(Path.GetDirectoryName(outDestPath)) Then Directory.CreateDirectory(outDestPath)
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
+                        AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
+                        If GDTessOCRPages(threadGDPDF(_ThreadId), OCRErrors) = True Then
+                            If Not Directory.Exists(Path.GetDirectoryName(outDestPath)) Then Directory.CreateDirectory(Path.GetDirectoryName(outDestPath))
 
 
-                        threadGDPDF(_ThreadId).SaveToFile(OCRPath)
-                        WriteThreadLog("   ReleaseFile: OCRSaved as " & OCRPath, 3)
-                        _gdPictureOcr(_ThreadId).ReleaseOCRResults()
-                        infile = OCRPath
+                            threadGDPDF(_ThreadId).SaveToFile(OCRPath)
+                            WriteThreadLog("   ReleaseFile: OCRSaved as " & OCRPath, 3)
+                            _gdPictureOcr(_ThreadId).ReleaseOCRResults()
+                            infile = OCRPath
 
-                    Else
-                        DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", OCRErrors)
-                    End If
-
-                    threadGDPDF(_ThreadId).CloseDocument()
+                        Else
+                            DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", OCRErrors)
+                        End If
+                    Finally
+                        threadGDPDF(_ThreadId).CloseDocument()
+                    End Try
 
                 End If
                 '---------------------Release New File------------------------------------------------------------'
