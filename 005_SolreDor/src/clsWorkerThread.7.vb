@@ -130,6 +130,8 @@ Partial Public Class clsWorkerThread
             File.Move(ocrOut(_ThreadId), infile)
             PerformPDFEnhancements = True
         Catch ex As Exception
+            WriteThreadLog("PerformPDFEnhancements:" & ex.Message, 3)
+            threadGDPDF(_ThreadId).CloseDocument()
             Return False
         End Try
     End Function
@@ -294,7 +296,7 @@ Partial Public Class clsWorkerThread
             ' The count comes from ReadBarcodes, not from the number of regions redacted.
             Return iBarcodeCounter
         Catch exp As Exception
-            Return 0
+            Throw
         End Try
 
     End Function
