@@ -3,8 +3,8 @@ Imports System.IO
 Imports GdPicture14
 Partial Public Class clsWorkerThread
     ''' <summary>
-    ''' Returns the number of barcode regions redacted across all pages. On any exception the
-    ''' function falls through to End Function and returns 0.
+    ''' Returns the number of barcode regions redacted across all pages. Any exception is passed
+    ''' on to the caller.
     ''' </summary>
     Private Function RedactBarcodes(ByRef tmpDoc As BatchItems, ByRef mypdf As GdPicturePDF, strMask As String) As Integer
         Try
@@ -96,7 +96,7 @@ Partial Public Class clsWorkerThread
 
             Return prjTotal
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
@@ -104,6 +104,8 @@ Partial Public Class clsWorkerThread
     Private Function ProcessWorkflows(ByRef inDoc As BatchItems, filename As String, strdestfile As String, inDocType As String, wfDataSet As DataSet) As Boolean
         ' An absent dataset or one without tables counts as success, and nothing is opened or
         ' written.
+        Dim mypdf As GdPicturePDF = Nothing
+        Dim OriginalPDF As GdPicturePDF = Nothing
         Try
             If IsNothing(wfDataSet) = True Then
                 Return True
@@ -131,6 +133,8 @@ Partial Public Class clsWorkerThread
             ReDim upperhitarray(999)
             Dim highlightID As Integer
             Dim prjTotal As Integer
+            Dim patternHits As Integer
+            Dim pdfState As GdPictureStatus = GdPictureStatus.OK
 
             ReDim hitPosition(999)
 
@@ -143,10 +147,8 @@ Partial Public Class clsWorkerThread
             Dim AuditString As String
             Dim workObjectName As String
             Dim logOutput As String
-            Dim mypdf As GdPicturePDF
             Dim blnprocessed As Boolean
             Dim foundpattern As Boolean
-            Dim OriginalPDF As GdPicturePDF
             AuditString = ""
             workObjectName = inDoc.GUIID
             Dim ErrMsg As String
@@ -181,6 +183,7 @@ Partial Public Class clsWorkerThread
 
             For c As Integer = 0 To wfDataSet.Tables(0).Rows.Count - 1
                 CurPattern = wfDataSet.Tables(0).Rows.Item(c)
+                patternHits = prjTotal
                 ' Each row supplies the pattern name, the mask style (Masking), the search
                 ' expression (RedactionScript) and an optional Replacement. A DBNull Replacement
                 ' becomes an empty string.
@@ -195,10 +198,10 @@ Partial Public Class clsWorkerThread
                     workOutReplacement = ""
                 End If
                 If PatternName.ToLower = "barcode" Then
-                    prjTotal = RedactBarcodes(inDoc, mypdf, tmpMasking)
+                    prjTotal += RedactBarcodes(inDoc, mypdf, tmpMasking)
                 Else
 
-                    StartCount = lvInfractions.Items.Count - 1
+                    StartCount = lvInfractions.Items.Count
 
                     ' This clamp keeps the list index non-negative when the infractions list is
                     ' empty.
@@ -303,17 +306,19 @@ Partial Public Class clsWorkerThread
                             End If
                     End Select
                 End If
+                If prjTotal > patternHits Then
+                    AuditString &= PatternName & "|"
+                End If
             Next
             If prjTotal > 0 Then
-                AuditString &= PatternName & "|"
                 NotifyInfractions(prjTotal.ToString)
 
                 ' Image documents save the untouched original with the redactions. Other types
                 ' save the OCR'd working file.
                 If blnprocessed Then
-                    OriginalPDF.SaveToFile(strdestfile)
+                    pdfState = OriginalPDF.SaveToFile(strdestfile)
                 Else
-                    mypdf.SaveToFile(strdestfile)
+                    pdfState = mypdf.SaveToFile(strdestfile)
                     mypdf.CloseDocument()
                 End If
                 ' The status is "Completed" whether or not hits were found. Only the message tells
@@ -330,8 +335,6 @@ Partial Public Class clsWorkerThread
                 BackupSourceFile(inDoc, MiningProps(_ThreadId))
                 DeleteSourceFile(inDoc)
             End If
-            Dim pdfState As GdPictureStatus
-            pdfState = mypdf.GetStat()
 
             If pdfState <> GdPictureStatus.OK Then
                 DBAddException(workObjectName, "ProcessWorkflow", "Saving File", pdfState.ToString)
@@ -344,7 +347,12 @@ Partial Public Class clsWorkerThread
             End If
             Return True
         Catch ex As Exception
+            NotifyError("   ProcessWorkflows:" & ex.Message)
+            DBAddException(inDoc.GUIID, "ProcessWorkflow", "ProcessWorkflows", ex.Message)
             Return False
+        Finally
+            If mypdf IsNot Nothing Then mypdf.Dispose()
+            If OriginalPDF IsNot Nothing Then OriginalPDF.Dispose()
         End Try
     End Function
     ''' <summary>
