@@ -36,8 +36,8 @@ Partial Public Class clsWorkerThread
             If inString = True Then 'match entire line to first found instance of the supplied string
                 For linecnt As Integer = 0 To wordline - 1
                     IROCR(_ThreadId).Blk_getLineText(inBlock, linecnt, RowText)
-                    wordcnt = IROCR(_ThreadId).Blk_GetWordCnt(inBlock, linecnt)
-                    For rowcnt As Integer = 0 To wordcnt - 1
+                    Dim linewords As Integer = IROCR(_ThreadId).Blk_GetWordCnt(inBlock, linecnt)
+                    For rowcnt As Integer = 0 To linewords - 1
                         IROCR(_ThreadId).Blk_getWordText(inBlock, linecnt, rowcnt, BlkRowWrdTxt)
                         ' The comparison is case-insensitive, and only the first match on each
                         ' line is counted.
@@ -47,7 +47,7 @@ Partial Public Class clsWorkerThread
                                 WordQual = wQual
                             End If
                             rtnQual = rtnQual + wQual
-                            wordcnt = 1 'added this to escape loop as soon as the word value matched
+                            wordcnt += 1 'count one matched word per line
                             Exit For 'found the word
                         End If
                     Next
@@ -66,7 +66,7 @@ Partial Public Class clsWorkerThread
                 Next
             End If
             'average out the confidence levels accross the block
-            rtnQual = rtnQual / wordcnt
+            If wordcnt > 0 Then rtnQual = rtnQual / wordcnt
             ' A value above 101 is out of range for a confidence and is reported as 0.
             If rtnQual > 101 Then 'Confidence returned is broken!
                 rtnQual = 0
@@ -105,10 +105,17 @@ Partial Public Class clsWorkerThread
             With New GdPicture14.GdPicturePDF()
                 ' The merged result overwrites strSourcePDF, with the source pages first and
                 ' the appended pages after them.
-                .MergeDocuments(New String() {strSourcePDF, strAppendPDF}, strSourcePDF)
+                Dim mergedPDF As String = System.IO.Path.GetTempFileName()
+                Dim mergeStatus As GdPictureStatus = .MergeDocuments(New String() {strSourcePDF, strAppendPDF}, mergedPDF)
                 .CloseDocument()
                 .Dispose()
-                NotifyStatus("  Saved to " + System.IO.Path.GetFileName(strSourcePDF))
+                If mergeStatus = GdPictureStatus.OK Then
+                    System.IO.File.Copy(mergedPDF, strSourcePDF, True)
+                    NotifyStatus("  Saved to " + System.IO.Path.GetFileName(strSourcePDF))
+                Else
+                    NotifyError("  MergePDF Error converting to PDF " + mergeStatus.ToString())
+                End If
+                System.IO.File.Delete(mergedPDF)
             End With
         Catch ex As Exception
             NotifyError("  MergePDF Error converting to PDF " + Err.Description)
@@ -317,7 +324,7 @@ Partial Public Class clsWorkerThread
             Dim h, w As Integer
             w = _gdPictureImaging(_ThreadId).GetWidth(InID) 'zone_Right
             h = _gdPictureImaging(_ThreadId).GetHeight(InID) 'zone_Height
-            If DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization = True Then
+            If DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization = True Or DocTypePropsArray(_ThreadId).enhanceProps.RemoveSpeckles = True Then
                 ' AdvSensitivity is stored as a percentage. For example, 35 is passed as 0.35.
                 _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(InID, DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100, DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
             End If
@@ -373,8 +380,8 @@ Partial Public Class clsWorkerThread
             Dim isString() As String
             isString = Split(zonestring, ":")
             ' Zone strings read as tag:left:top:width:height with an optional sixth page part.
-            ' With fewer than five parts this throws, and the Catch leaves the remaining ByRef
-            ' outputs as the caller passed them.
+            ' With fewer than five parts this throws, and the error is passed on to the caller
+            ' unless the string is too short to be a zone (3 characters or less), which callers skip.
             zoneLeft = CDbl(Trim(isString(1)))
             zoneTop = CDbl(Trim(isString(2)))
             zonewidth = CDbl(Trim(isString(3)))
@@ -408,6 +415,7 @@ Partial Public Class clsWorkerThread
             If zoneLeft < 0 Then zoneLeft = 0
             If zoneTop < 0 Then zoneTop = 0
         Catch ex As Exception
+            If zonestring.Length > 3 Then Throw
         End Try
     End Sub
     Private Sub GetAnchorPoint(ByRef inMiningProp As MiningDef, ByVal zone1string As String, ByVal ImageID As Integer)
