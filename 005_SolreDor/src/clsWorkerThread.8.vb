@@ -133,10 +133,17 @@ Partial Public Class clsWorkerThread
             strArrayPDFs(0) = strSourcePDF
             strArrayPDFs(1) = strAppendPDF
 
-            GdpObj.MergeDocuments(strArrayPDFs, strSourcePDF)
+            Dim mergedPDF As String = System.IO.Path.GetTempFileName()
+            Dim mergeStatus As GdPicture14.GdPictureStatus = GdpObj.MergeDocuments(strArrayPDFs, mergedPDF)
             GdpObj.CloseDocument()
             GdpObj.Dispose()
-            NotifyStatus("  Saved to " + System.IO.Path.GetFileName(strSourcePDF))
+            If mergeStatus = GdPicture14.GdPictureStatus.OK Then
+                System.IO.File.Copy(mergedPDF, strSourcePDF, True)
+                NotifyStatus("  Saved to " + System.IO.Path.GetFileName(strSourcePDF))
+            Else
+                NotifyError("  MergePDF Error converting to PDF " + mergeStatus.ToString())
+            End If
+            System.IO.File.Delete(mergedPDF)
         Catch ex As Exception
             NotifyError("  MergePDF Error converting to PDF " + Err.Description)
         End Try
@@ -335,7 +342,7 @@ Partial Public Class clsWorkerThread
             PageWidth = _gdPictureImaging(_ThreadId).GetWidth(InID)
             PageHeight = _gdPictureImaging(_ThreadId).GetHeight(InID)
 
-            If (DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization = True) Then
+            If (DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization = True Or DocTypePropsArray(_ThreadId).enhanceProps.RemoveSpeckles = True) Then
 
                 ' Sensitivity is stored as a percentage, so 35 becomes 0.35.
                 _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(InID, DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100, DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
@@ -412,8 +419,8 @@ Partial Public Class clsWorkerThread
     ''' anchor: "aocr:100:200:300:50:last" with anchor (40, 10) gives left 140, top 210, page 99.
     ''' </summary>
     Private Sub GetZoneLocations(ByVal zonestring As String, ByRef zoneLeft As Integer, ByRef zoneTop As Integer, ByRef zonewidth As Integer, ByRef zoneheight As Integer, ByRef zonePage As Integer, ByVal aLeft As Integer, ByVal aTop As Integer)
-        ' A non-numeric field throws and is ignored, which leaves the ByRef values set only up to
-        ' that point.
+        ' A missing or non-numeric field throws, and the error is passed on to the caller unless
+        ' the string is too short to be a zone (3 characters or less), which callers skip.
         Try
             Dim StrArray As String() = Split(zonestring, ":")
             zoneLeft = Trim(StrArray(1))
@@ -443,7 +450,7 @@ Partial Public Class clsWorkerThread
             If zoneTop < 0 Then zoneTop = 0
 
         Catch ex As Exception
-
+            If zonestring.Length > 3 Then Throw
         End Try
     End Sub
 
