@@ -1485,7 +1485,7 @@ ErrHandler:
                 G_activeCommand = "ARRow"
             Case "b", "bo", "box"
                 G_activeCommand = "Box"
-            Case "ci", "cir", "circ", "Circl", "circle"
+            Case "ci", "cir", "circ", "circl", "circle"
                 G_activeCommand = "CIrcle"
             Case "co", "cop", "copy"
                 G_activeCommand = "COpy"
@@ -1789,6 +1789,7 @@ ErrHandler:
         Dim spos As Integer = 1
         Dim i As Integer
         PageText = inPDF.GetPageText
+        inPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
         For i = 0 To textHits - 1 ' searchstring
             MyPat = strFound(i)
             Dim PatX As String = New String("x"c, MyPat.Length)
