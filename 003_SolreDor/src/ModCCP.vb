@@ -1551,7 +1551,7 @@ errorhandle:
                 G_activeCommand = "ARRow"
             Case "b", "bo", "box"
                 G_activeCommand = "Box"
-            Case "ci", "cir", "circ", "Circl", "circle"
+            Case "ci", "cir", "circ", "circl", "circle"
                 G_activeCommand = "CIrcle"
             Case "co", "cop", "copy"
                 G_activeCommand = "COpy"
@@ -1861,6 +1861,7 @@ errorhandle:
         Dim mymatchcount As Integer = GetRegexHits(inPDF.GetPageText(), inregexString, outStrings, "xx")
         Dim stringStart As Integer = 1
         Dim pageText As String = inPDF.GetPageText()
+        inPDF.SetMeasurementUnit(PdfMeasurementUnit.PdfMeasurementUnitInch)
         For I As Integer = 0 To mymatchcount - 1
             theString = outStrings(I)
             Dim maskString As String = New String("x"c, theString.Length)
