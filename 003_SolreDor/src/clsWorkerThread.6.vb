@@ -172,29 +172,33 @@ Partial Public Class clsWorkerThread
                 If MiningProps(_ThreadId).SearchablePDF Then
                     WriteThreadLog("   ReleaseFile:OCRING " & infile, 3)
 
+                    If threadGDPDF(_ThreadId) IsNot Nothing Then threadGDPDF(_ThreadId).Dispose()
                     threadGDPDF(_ThreadId) = New GdPicturePDF
                     threadGDPDF(_ThreadId).LoadFromFile(infile, True)
-                    Dim OCRProblem As String = ""
+                    Try
+                        Dim OCRProblem As String = ""
 
-                    Dim ocrfileSave As String = ModCCP.Temp_Path() & inDoc.GUIID.ToString & "OCR.pdf"
-                    NotifyProgress("OCRing")
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
-                    AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
-                    AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
+                        Dim ocrfileSave As String = ModCCP.Temp_Path() & inDoc.GUIID.ToString & "OCR.pdf"
+                        NotifyProgress("OCRing")
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesProgress, AddressOf OcrPagesProgress
+                        AddHandler threadGDPDF(_ThreadId).BeforePageOcr, AddressOf BeforePageOcr
+                        AddHandler threadGDPDF(_ThreadId).OcrPagesDone, AddressOf OcrPagesDone
 
-                    If GDTessOCRPages(threadGDPDF(_ThreadId), OCRProblem) = True Then
-                        If IO.Directory.Exists(IO.Path.GetDirectoryName(outDestPath)) = False Then
-                            IO.Directory.CreateDirectory(outDestPath)
+                        If GDTessOCRPages(threadGDPDF(_ThreadId), OCRProblem) = True Then
+                            If IO.Directory.Exists(IO.Path.GetDirectoryName(outDestPath)) = False Then
+                                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(outDestPath))
+                            End If
+                            threadGDPDF(_ThreadId).SaveToFile(ocrfileSave)
+                            WriteThreadLog("   ReleaseFile: OCRSaved as " & ocrfileSave, 3)
+
+                            _gdPictureOcr(_ThreadId).ReleaseOCRResults()
+                            infile = ocrfileSave
+                        Else
+                            ModDB.DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", OCRProblem)
                         End If
-                        threadGDPDF(_ThreadId).SaveToFile(ocrfileSave)
-                        WriteThreadLog("   ReleaseFile: OCRSaved as " & ocrfileSave, 3)
-
-                        _gdPictureOcr(_ThreadId).ReleaseOCRResults()
-                        infile = ocrfileSave
-                    Else
-                        ModDB.DBAddException(inDoc.GUIID, "OCRPDF", "OCRAllPages", OCRProblem)
-                    End If
-                    threadGDPDF(_ThreadId).CloseDocument()
+                    Finally
+                        threadGDPDF(_ThreadId).CloseDocument()
+                    End Try
                 End If
                 If System.IO.File.Exists(infile) = False Then
                     ModDB.DBAddException(inDoc.GUIID, "Created File", "Does not exist", "Source file does not exist")
