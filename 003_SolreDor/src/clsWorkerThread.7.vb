@@ -162,6 +162,8 @@ Partial Public Class clsWorkerThread
             File.Move(Me.ocrOut(Me._ThreadId), infile)
             Return True
         Catch ex As Exception
+            WriteThreadLog("PerformPDFEnhancements:" & ex.Message, 3)
+            threadGDPDF(Me._ThreadId).CloseDocument()
             Return False
         End Try
 
@@ -360,7 +362,7 @@ Partial Public Class clsWorkerThread
             Return BarcodeCount
 
         Catch ex As Exception
-            Return 0
+            Throw
         End Try
 
     End Function
