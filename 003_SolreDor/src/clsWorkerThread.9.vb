@@ -127,10 +127,17 @@ Partial Public Class clsWorkerThread
             MyFiles(0) = strSourcePDF
             MyFiles(1) = strAppendPDF
             ' The merged result is written over the first input's path.
-            objPDF.MergeDocuments(MyFiles, strSourcePDF)
+            Dim mergedPDF As String = Path.GetTempFileName()
+            Dim mergeStatus As GdPictureStatus = objPDF.MergeDocuments(MyFiles, mergedPDF)
             objPDF.CloseDocument()
             objPDF.Dispose()
-            NotifyStatus("  Saved to " & Path.GetFileName(strSourcePDF))
+            If mergeStatus = GdPictureStatus.OK Then
+                File.Copy(mergedPDF, strSourcePDF, True)
+                NotifyStatus("  Saved to " & Path.GetFileName(strSourcePDF))
+            Else
+                NotifyError("  MergePDF Error converting to PDF " & mergeStatus.ToString())
+            End If
+            File.Delete(mergedPDF)
         Catch ex As Exception
             NotifyError("  MergePDF Error converting to PDF " & Err.Description)
         End Try
@@ -333,7 +340,7 @@ Partial Public Class clsWorkerThread
             Dim w As Integer = _gdPictureImaging(_ThreadId).GetWidth(InID)
             Dim h As Integer = _gdPictureImaging(_ThreadId).GetHeight(InID)
 
-            If DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization Then
+            If DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization Or DocTypePropsArray(_ThreadId).enhanceProps.RemoveSpeckles Then
                 ' Sensitivity is stored as a percentage: 35 becomes 0.35.
                 _gdPictureImaging(_ThreadId).ConvertTo1BppSauvola(InID, DocTypePropsArray(_ThreadId).enhanceProps.AdvSensitivity / 100, DocTypePropsArray(_ThreadId).enhanceProps.AdvThreshold, DocTypePropsArray(_ThreadId).enhanceProps.AdvSmoothKernel)
             End If
