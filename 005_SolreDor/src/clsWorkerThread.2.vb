@@ -242,11 +242,11 @@ Partial Public Class clsWorkerThread
 
                             If DocTypePropsArray(_ThreadId).PDFSaveIsMono Then SavePDFtoMonoTIF(myBatchItem, infile)
 
-                            ' TimeSpan.Minutes is only the minutes component (0 to 59), so 1 h
-                            ' 5 min 20 s prints as 5 minutes, 20 secs.
+                            ' TotalMinutes keeps whole hours, so 1 h 5 min 20 s prints as 65
+                            ' minutes, 20 secs.
                             Dim d As TimeSpan = Date.Now - start
                             freemem = getAvailableRAM()
-                            NotifyStatus("   TIFRendering of " & pages.ToString & " pages completed in " & d.Minutes.ToString & " minutes, " & d.Seconds.ToString & " secs FreeMem:" & freemem.ToString)
+                            NotifyStatus("   TIFRendering of " & pages.ToString & " pages completed in " & Math.Floor(d.TotalMinutes).ToString & " minutes, " & d.Seconds.ToString & " secs FreeMem:" & freemem.ToString)
 
                             myBatchItem.PageCount = pages
 
@@ -471,14 +471,15 @@ Partial Public Class clsWorkerThread
 
                             End If
 
-                            ' A failed read only sends the file to QA. Flow goes on, so the
-                            ' source delete and the workflow or stamp step below still run; the
-                            ' final plain release skips mined files.
+                            ' A failed read sends the file to QA and leaves the item, so the
+                            ' source delete and the workflow or stamp step below do not run.
                             If readOK = False Then
                                 Dim strErrors As String = "Text Mining Confidence " & threadPages(1).Confidence & " is below set confidence of " & MiningProps(_ThreadId).QAConfidence.ToString
                                 NotifyStatus("   " & strErrors)
                                 QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, strErrors, 0)
                                 NotifyQA("Issues")
+                                dbUpdateDocumentLastStep(myBatchItem.GUIID, myBatchItem.LastSteps)
+                                Continue While
                             Else
                                 dbUpdateDocumentOCRMining(myBatchItem.GUIID, threadPages(1).RegexResults, threadPages(1).Confidence, mindexname, mfoldername)
 
@@ -500,6 +501,8 @@ Partial Public Class clsWorkerThread
                                         Else
                                             NotifyStatus("   File Rejected:" & strMsgboxTemp)
                                             QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, strMsgboxTemp, SplitExtractCount)
+                                            dbUpdateDocumentLastStep(myBatchItem.GUIID, myBatchItem.LastSteps)
+                                            Continue While
                                         End If
 
                                     ElseIf DocTypePropsArray(_ThreadId).SplitEveryN Then
@@ -510,6 +513,8 @@ Partial Public Class clsWorkerThread
                                         Else
                                             NotifyStatus("   File Rejected:" & strMsgboxTemp)
                                             QAFile(myBatchItem.GUIID, myBatchItem.sourcefile, strMsgboxTemp, SplitExtractCount)
+                                            dbUpdateDocumentLastStep(myBatchItem.GUIID, myBatchItem.LastSteps)
+                                            Continue While
                                         End If
 
                                     Else
@@ -544,7 +549,8 @@ Partial Public Class clsWorkerThread
 
                             End If
 
-                            ' The source is deleted after text mining whatever its outcome.
+                            ' Reached only after a text-mined release; the QA paths leave the
+                            ' loop before this point.
                             DeleteSourceFile(myBatchItem)
 
                         End If
@@ -575,19 +581,22 @@ Partial Public Class clsWorkerThread
                                 'Perform basic enhancements
                                 If ThreadSaveImagetoPDF(myBatchItem, mindexname, 1, pages, OutFile2) Then
                                     BackupSourceFile(myBatchItem, MiningProps(_ThreadId))
-                                    ReleaseFile(myBatchItem, OutFile2, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-                                    myBatchItem.Success = True
-                                    DeleteSourceFile(myBatchItem)
+                                    If ReleaseFile(myBatchItem, OutFile2, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                        myBatchItem.Success = True
+                                        DeleteSourceFile(myBatchItem)
+                                    End If
                                 End If
                             ElseIf DocTypePropsArray(_ThreadId).StampBarcodes Then
                                 myBatchItem.LastSteps &= "StampBCode,"
-                                ReleaseFile(myBatchItem, myBatchItem.sourcefile, strReleaseErr, "", "", 1)
-                                myBatchItem.Success = True
-                                DeleteSourceFile(myBatchItem)
+                                If ReleaseFile(myBatchItem, myBatchItem.sourcefile, strReleaseErr, "", "", 1) Then
+                                    myBatchItem.Success = True
+                                    DeleteSourceFile(myBatchItem)
+                                End If
                             ElseIf myBatchItem.Success = False And Not MiningProps(_ThreadId).TextMining And Not MiningProps(_ThreadId).BarcodeMining Then
-                                ReleaseFile(myBatchItem, myBatchItem.PDFFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-                                myBatchItem.Success = True
-                                DeleteSourceFile(myBatchItem)
+                                If ReleaseFile(myBatchItem, myBatchItem.PDFFile, strReleaseErr, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                    myBatchItem.Success = True
+                                    DeleteSourceFile(myBatchItem)
+                                End If
                             End If
                         End If
                     End If
@@ -613,9 +622,9 @@ Partial Public Class clsWorkerThread
             dbUpdateDocumentLastStep(myBatchItem.GUIID, myBatchItem.LastSteps)
         End While
         threadTimer.Stop()
-        ' Elapsed.Minutes drops whole hours in the same way, so a 65-minute batch shows 5
+        ' Elapsed.TotalMinutes keeps whole hours, so a 65-minute batch shows 65
         ' minutes.
-        NotifyStatus("--> Batch Finished at: " & Date.Now.ToShortTimeString & " Duration:" & threadTimer.Elapsed.Minutes.ToString & " minutes, " & threadTimer.Elapsed.Seconds.ToString & " secs")
+        NotifyStatus("--> Batch Finished at: " & Date.Now.ToShortTimeString & " Duration:" & Math.Floor(threadTimer.Elapsed.TotalMinutes).ToString & " minutes, " & threadTimer.Elapsed.Seconds.ToString & " secs")
         NotifyStatus("-->Thread Finished")
         System.Threading.Thread.Sleep(1000)
         NotifyPending(files.Count.ToString)
