@@ -66,13 +66,13 @@ Partial Public Class clsWorkerThread
             End If
 
             DITCITEM.LastSteps += "ProcessWorkflow,"
-            DITCITEM.redacttasks = ""
             If DITCITEM.redacttasks <> "" Then
                 workflowDataSet = ModDB.DBCreateWorkFlowDataset(DITCITEM.redacttasks)
             Else
                 workflowDataSet = ModDB.DBLoadWorkFlowTaskstoDataSet(MiningProps(_ThreadId).WorkflowName)
                 NotifyStatus("   Processing Privacy Workflow: " + MiningProps(_ThreadId).WorkflowName)
             End If
+            DITCITEM.redacttasks = ""
 
             If ProcessWorkflows(DITCITEM, DITCITEM.PDFFile, strOutFile, doctype, workflowDataSet) = False Then
                 RejectFile(DITCITEM, DITCITEM.sourcefile, inFile, "WorkflowTask Problems")
@@ -131,7 +131,9 @@ Partial Public Class clsWorkerThread
                 End If
             Next
         Catch ex As Exception
-
+            threadPages(pageid).RegexResults = ""
+            threadPages(pageid).Confidence = ""
+            NotifyError("GetBestOCRResults" & ex.Message)
         End Try
     End Sub
 
@@ -148,14 +150,17 @@ Partial Public Class clsWorkerThread
 
 
     Private Function ThreadSaveImagetoPDF(ByVal InDocument As clsWorkerThread.BatchItems, ByVal NamingScript As String, ByVal startPage As Integer, ByVal endpage As Integer, ByRef outFile As String) As Boolean
+        Dim gdpic2 As GdPictureImaging = Nothing
+        Dim gdpicp As GdPicturePDF = Nothing
+        Dim gdImageID As Integer = 0
         Try
-            Dim gdpic2 As GdPictureImaging = New GdPictureImaging()
+            gdpic2 = New GdPictureImaging()
             Dim gdstat2 As GdPictureStatus
             Dim sourceImage As String
 
             sourceImage = InDocument.ImageFile
 
-            Dim gdpicp As New GdPicturePDF()
+            gdpicp = New GdPicturePDF()
             ' The output name is the document GUID in the temp folder and is returned through
             ' outFile.
             outFile = Temp_Path() & InDocument.GUIID & ".pdf"
@@ -171,8 +176,6 @@ Partial Public Class clsWorkerThread
             Else
                 gdpicp.NewPDF()
             End If
-
-            Dim gdImageID As Integer
 
             gdImageID = gdpic2.CreateGdPictureImageFromFile(sourceImage)
 
@@ -202,6 +205,7 @@ Partial Public Class clsWorkerThread
 
             gdstat2 = gdpicp.SaveToFile(outFile)
             gdpic2.ReleaseGdPictureImage(gdImageID)
+            gdImageID = 0
             gdpic2.Dispose()
             If gdstat2 <> GdPictureStatus.[OK] Then
                 NotifyError("gdSavetoPDF" & gdstat2.ToString)
@@ -213,6 +217,15 @@ Partial Public Class clsWorkerThread
             ThreadSaveImagetoPDF = (gdstat2 = GdPictureStatus.OK)
 
         Catch ex As Exception
+            If gdpic2 IsNot Nothing Then
+                If gdImageID <> 0 Then
+                    gdpic2.ReleaseGdPictureImage(gdImageID)
+                End If
+                gdpic2.Dispose()
+            End If
+            If gdpicp IsNot Nothing Then
+                gdpicp.Dispose()
+            End If
             ThreadSaveImagetoPDF = False
         End Try
     End Function
@@ -454,9 +467,11 @@ Partial Public Class clsWorkerThread
                         newPage1barcodes = Split(confirmedbarcodes, "|")
                         newbarcodeConf = Split(confirmedConf, "|")
                         newbarcodepositions = Split(confirmedbarcodepositions, "|")
+                        newbarcodesType = Split(confirmedbarcodeType, "|")
                         confirmedbarcodes = ""
                         confirmedConf = ""
                         confirmedbarcodepositions = ""
+                        confirmedbarcodeType = ""
                         For i As Integer = 0 To newPage1barcodes.Length - 1
                             ' String.Contains compares case-sensitively here. The bookmark split
                             ' check in BookmarkSplits ignores case.
@@ -488,7 +503,8 @@ Partial Public Class clsWorkerThread
                 ' pattern uses a %bar token. Without one, any barcodes are accepted.
                 If InStr(MiningProps(_ThreadId).FileRenameString, "%bar") > 0 Or InStr(MiningProps(_ThreadId).FolderString, "%bar") > 0 Then
                     If Not threadPages(1).Barcodes = "" Then
-                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Split(threadPages(1).Barcodes, "|").Length Then
+                        newPage1barcodes = Split(threadPages(1).Barcodes, "|")
+                        If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > newPage1barcodes.Length Then
                             strMessage = "Not enough Barcodes were found on Page 1"
                             ValidateBarcodeExtractions = False
                             Exit Function
@@ -638,7 +654,7 @@ Partial Public Class clsWorkerThread
                             ValidateExtractions = False
                             Exit Function
                         Else
-                            If newbarcodes(0).Length = 0 Or newbarcodes(1).Length = 0 Then
+                            If newbarcodes.Length <= 1 OrElse newbarcodes(0).Length = 0 OrElse newbarcodes(1).Length = 0 Then
                                 strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                                 ValidateExtractions = False
                                 Exit Function
