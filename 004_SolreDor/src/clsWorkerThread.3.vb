@@ -25,7 +25,6 @@ Partial Public Class clsWorkerThread
             End If
 
             DITCITEM.LastSteps &= "ProcessWorkflow,"
-            DITCITEM.redacttasks = ""
 
 
             If DITCITEM.redacttasks <> "" Then
@@ -34,6 +33,7 @@ Partial Public Class clsWorkerThread
                 workflowDataSet = ModDB.DBLoadWorkFlowTaskstoDataSet(MiningProps(_ThreadId).WorkflowName)
                 NotifyStatus("   Processing Privacy Workflow: " & MiningProps(_ThreadId).WorkflowName)
             End If
+            DITCITEM.redacttasks = ""
             If Not ProcessWorkflows(DITCITEM, DITCITEM.PDFFile, strDestinFile, doctype, workflowDataSet) Then
                 RejectFile(DITCITEM, DITCITEM.sourcefile, strError, "WorkflowTask Problems")
             Else
@@ -104,26 +104,30 @@ Partial Public Class clsWorkerThread
                 End If
             Next
         Catch ex As Exception
-
+            threadPages(pageid).RegexResults = ""
+            threadPages(pageid).Confidence = ""
+            NotifyError("GetBestOCRResults" & ex.Message)
         End Try
     End Sub
     Private Sub SetOCRProperties()
 
     End Sub
     Private Function ThreadSaveImagetoPDF(ByVal InDocument As BatchItems, ByVal NamingScript As String, ByVal startPage As Integer, ByVal endpage As Integer, ByRef outFile As String) As Boolean
+        Dim hImage As Integer
+        Dim mPDF As GdPicturePDF = Nothing
+        Dim gdd As GdPictureImaging = Nothing
         Try
             Dim PageStat As GdPictureStatus
             Dim bRes As Boolean
-            Dim hImage As Integer
             Dim newImage As Integer
-            Dim mPDF As GdPicturePDF = New GdPicturePDF
+            mPDF = New GdPicturePDF
             Dim AttachmentFile = InDocument.ImageFile
 
             ' The output is always the temp folder plus the document GUID, so a second run for the
             ' same GUID overwrites it.
             outFile = Temp_Path() & InDocument.GUIID & ".pdf"
             WriteThreadLog("ThreadSaveImagetoPDF:" & outFile, 3)
-            Dim gdd As GdPictureImaging = New GdPictureImaging
+            gdd = New GdPictureImaging
 
             bRes = mPDF.SetAuthor(CurrentUser.UserName)
             bRes = mPDF.SetTitle("ImageRamp Enhanced PDF")
@@ -156,6 +160,7 @@ Partial Public Class clsWorkerThread
             Next
             PageStat = mPDF.SaveToFile(outFile)
             bRes = gdd.ReleaseGdPictureImage(hImage)
+            hImage = 0
             gdd.Dispose()
             ' A non-zero save status is reported, and the function then returns False.
             If PageStat <> GdPictureStatus.OK Then
@@ -166,6 +171,11 @@ Partial Public Class clsWorkerThread
             mPDF.Dispose()
             Return PageStat = GdPictureStatus.OK
         Catch ex As Exception
+            If gdd IsNot Nothing Then
+                If hImage <> 0 Then gdd.ReleaseGdPictureImage(hImage)
+                gdd.Dispose()
+            End If
+            If mPDF IsNot Nothing Then mPDF.Dispose()
             Return False
         End Try
     End Function
@@ -415,8 +425,7 @@ Partial Public Class clsWorkerThread
                     strMessage = "No barcodes found on Page 1.  Check your Barcode Settings (Type, Confidence, Min, Max, etc.)"
                     Return False
                 End If
-                ' Barcodes here is the array from the last page the loop filtered, after whichever
-                ' filters ran on it.
+                Barcodes = Split(threadPages(1).Barcodes, "|")
                 If DocTypePropsArray(_ThreadId).FindMultiple And DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Barcodes.Length Then
                     strMessage = "Not enough Barcodes were found on Page 1"
                     Return False
@@ -426,10 +435,7 @@ Partial Public Class clsWorkerThread
                         strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                         Return False
                     Else
-                        ' Reached when Page2Barcodes is non-empty or Barcodes has at least two
-                        ' elements. With one element, Barcodes(1) throws and the catch returns
-                        ' False.
-                        If Barcodes(0).Length = 0 Or Barcodes(1).Length = 0 Then
+                        If Barcodes.Length <= 1 OrElse Barcodes(0).Length = 0 OrElse Barcodes(1).Length = 0 Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
                         End If
@@ -492,7 +498,7 @@ Partial Public Class clsWorkerThread
                         strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                         Return False
                     Else
-                        If Barcodes(0).Length = 0 Or Barcodes(1).Length = 0 Then
+                        If Barcodes.Length <= 1 OrElse Barcodes(0).Length = 0 OrElse Barcodes(1).Length = 0 Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
                         End If
