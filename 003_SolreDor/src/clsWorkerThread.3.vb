@@ -34,14 +34,13 @@ Partial Public Class clsWorkerThread
 
             DITCITEM.LastSteps += "ProcessWorkflow,"
 
-            DITCITEM.redacttasks = ""
-
             If DITCITEM.redacttasks <> "" Then
                 workflowDataSet = DBCreateWorkFlowDataset(DITCITEM.redacttasks)
             Else
                 workflowDataSet = DBLoadWorkFlowTaskstoDataSet(MiningProps(_ThreadId).WorkflowName)
                 NotifyStatus("   Processing Privacy Workflow: " & MiningProps(_ThreadId).WorkflowName)
             End If
+            DITCITEM.redacttasks = ""
 
 
             ' The workflow writes strPDFOutFilename. A False result sends the source file through
@@ -110,7 +109,9 @@ Partial Public Class clsWorkerThread
             Next
 
         Catch ex As Exception
-
+            threadPages(pageid).RegexResults = ""
+            threadPages(pageid).Confidence = ""
+            NotifyError("GetBestOCRResults" & ex.Message)
         End Try
     End Sub
 
@@ -188,6 +189,7 @@ Partial Public Class clsWorkerThread
             gdStatus = gdpdfout.SaveToFile(outFile)
 
             gdimage.ReleaseGdPictureImage(gdPDFImage)
+            gdPDFImage = 0
 
             gdimage.Dispose()
             ' A failed save is reported through NotifyError, and the function then returns False.
@@ -200,6 +202,11 @@ Partial Public Class clsWorkerThread
             Return gdStatus = GdPicture14.GdPictureStatus.OK
 
         Catch ex As Exception
+            If gdimage IsNot Nothing Then
+                If gdPDFImage <> 0 Then gdimage.ReleaseGdPictureImage(gdPDFImage)
+                gdimage.Dispose()
+            End If
+            If gdpdfout IsNot Nothing Then gdpdfout.Dispose()
             Return False
         End Try
 
@@ -516,11 +523,10 @@ Partial Public Class clsWorkerThread
                     Return False
                 Else
 
-                    ' The count check splits page 1's accepted list. strArr, used below, holds the
-                    ' split from the last page in the loop, which is page 1 only when SplitFiles is
-                    ' off. Accepted lists end in "|", so a split Length is usually one more than the
-                    ' number of barcodes kept.
-                    If DocTypePropsArray(_ThreadId).FindMultiple And (DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > Split(threadPages(1).Barcodes, "|").Length) Then
+                    ' The checks split page 1's accepted list. Accepted lists end in "|", so a split
+                    ' Length is usually one more than the number of barcodes kept.
+                    strArr = Split(threadPages(1).Barcodes, "|")
+                    If DocTypePropsArray(_ThreadId).FindMultiple And (DocTypePropsArray(_ThreadId).ExpectedBarcodeCount > strArr.Length) Then
                         strMessage = "Not enough Barcodes were found on Page 1"
                         Return False
                     End If
@@ -531,7 +537,7 @@ Partial Public Class clsWorkerThread
                         If (Page2Barcodes = "") And (strArr.Length <= 1) Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
-                        ElseIf ((strArr(0).Length = 0) Or (strArr(1).Length = 0)) Then
+                        ElseIf strArr.Length <= 1 OrElse strArr(0).Length = 0 OrElse strArr(1).Length = 0 Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
                         End If
@@ -627,7 +633,7 @@ Partial Public Class clsWorkerThread
                         If Page2Barcodes = "" And strArr.Length <= 1 Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
-                        ElseIf strArr(0).Length = 0 Or strArr(1).Length = 0 Then
+                        ElseIf strArr.Length <= 1 OrElse strArr(0).Length = 0 OrElse strArr(1).Length = 0 Then
                             strMessage = "Cover Sheet processing - No barcodes found on Page 2"
                             Return False
                         End If
