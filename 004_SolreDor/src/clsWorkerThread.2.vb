@@ -267,7 +267,7 @@ Partial Public Class clsWorkerThread
                             imageCount = ConvertPDF2TIF(ThreadPDF, batch, False, ProgressBar1, Label1, documentType, ErrMsg)
                             Dim TIFduration = System.DateTime.Now - TIFStart
                             FreeMem = getAvailableRAM()
-                            NotifyStatus("   TIFRendering completed in " & TIFduration.Minutes.ToString & " minutes, " & TIFduration.Seconds.ToString & " secs FreeMem:" & FreeMem.ToString)
+                            NotifyStatus("   TIFRendering completed in " & Math.Floor(TIFduration.TotalMinutes).ToString & " minutes, " & TIFduration.Seconds.ToString & " secs FreeMem:" & FreeMem.ToString)
                             batch.PageCount = imageCount
                             If imageCount = 0 Then
                                 ModDB.DBAddException(batch.GUIID, "PDF Document", "ConvertPDF2TIF", "Could Not be converted To TIF" & ErrMsg)
@@ -596,24 +596,27 @@ Partial Public Class clsWorkerThread
                                 WriteThreadLog("ProcessBatch: NotMining with enhancements", 3)
                                 If ThreadSaveImagetoPDF(batch, ReleaseFolder, 1, imageCount, ProcessedTIFF) Then
                                     BackupSourceFile(batch, MiningProps(_ThreadId))
-                                    ReleaseFile(batch, ProcessedTIFF, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-                                    batch.Success = True
-                                    DeleteSourceFile(batch)
+                                    If ReleaseFile(batch, ProcessedTIFF, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                        batch.Success = True
+                                        DeleteSourceFile(batch)
+                                    End If
                                 End If
 
                             ElseIf DocTypePropsArray(_ThreadId).StampBarcodes Then
                                 'stamp barcode
                                 batch.LastSteps &= "StampBCode,"
-                                ReleaseFile(batch, batch.sourcefile, outPutString, "", "", 1)
-                                batch.Success = True
-                                DeleteSourceFile(batch)
+                                If ReleaseFile(batch, batch.sourcefile, outPutString, "", "", 1) Then
+                                    batch.Success = True
+                                    DeleteSourceFile(batch)
+                                End If
 
                             ElseIf batch.Success = False Then
                                 'release files(s)
 
-                                ReleaseFile(batch, batch.PDFFile, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-                                batch.Success = True
-                                DeleteSourceFile(batch)
+                                If ReleaseFile(batch, batch.PDFFile, outPutString, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                    batch.Success = True
+                                    DeleteSourceFile(batch)
+                                End If
 
                             End If
 
