@@ -254,9 +254,9 @@ Partial Public Class clsWorkerThread
                             Dim Rendereinish As Date = Date.Now
                             Dim Renderduration As TimeSpan = Rendereinish - RenderStartTime
                             FreeRAM = getAvailableRAM()
-                            ' TimeSpan.Minutes and Seconds are components, not totals. A render of
-                            ' 1h 2m 5s is shown as "2 minutes, 5 secs".
-                            NotifyStatus("   TIFRendering of " & PageCount.ToString & " pages completed in " & Renderduration.Minutes.ToString & " minutes, " & Renderduration.Seconds.ToString & " secs FreeMem:" & FreeRAM.ToString)
+                            ' TotalMinutes keeps whole hours, so a render of 1h 2m 5s is shown as
+                            ' "62 minutes, 5 secs".
+                            NotifyStatus("   TIFRendering of " & PageCount.ToString & " pages completed in " & Math.Floor(Renderduration.TotalMinutes).ToString & " minutes, " & Renderduration.Seconds.ToString & " secs FreeMem:" & FreeRAM.ToString)
                             inf.PageCount = PageCount
                             If PageCount = 0 Then
                                 'Error unable to get pageCount
@@ -510,6 +510,8 @@ TextMiner:
                                 NotifyStatus("   " & QAString)
                                 QAFile(inf.GUIID, inf.sourcefile, QAString, 0)
                                 NotifyQA("Issues")
+                                DBUpdateDocumentLastStep(inf.GUIID, inf.LastSteps)
+                                Continue Do
                             Else
                                 DBUpdateDocumentOCRMining(inf.GUIID, threadPages(1).RegexResults, threadPages(1).Confidence, filerenamestring, folderstring)
                                 ' This default applies only when the profile has no mandatory zone
@@ -529,6 +531,8 @@ TextMiner:
                                         Else
                                             NotifyStatus("   File Rejected" & ":" & "" & strMsgboxTemp)
                                             QAFile(inf.GUIID, inf.sourcefile, strMsgboxTemp, BarcodeHits)
+                                            DBUpdateDocumentLastStep(inf.GUIID, inf.LastSteps)
+                                            Continue Do
                                         End If
                                     ElseIf DocTypePropsArray(_ThreadId).SplitEveryN Then
 
@@ -540,6 +544,8 @@ TextMiner:
                                             'reject split file pages
                                             NotifyStatus("   File Rejected" & ":" & "" & strMsgboxTemp)
                                             QAFile(inf.GUIID, inf.sourcefile, strMsgboxTemp, BarcodeHits)
+                                            DBUpdateDocumentLastStep(inf.GUIID, inf.LastSteps)
+                                            Continue Do
                                         End If
                                     Else
                                         ' text mining success....release all pages as single document
@@ -548,7 +554,12 @@ TextMiner:
                                         Thread.Sleep(500)
                                         ConvertImage2PDF(inf.ImageFile, compfile, PageCount)
                                         Thread.Sleep(500)
-                                        ReleaseFile(inf, compfile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
+                                        If ReleaseFile(inf, compfile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) = False Then
+                                            NotifyStatus("   File Rejected: could not release " & Path.GetFileName(compfile))
+                                            QAFile(inf.GUIID, inf.sourcefile, "Text mined file could not be released", BarcodeHits)
+                                            DBUpdateDocumentLastStep(inf.GUIID, inf.LastSteps)
+                                            Continue Do
+                                        End If
                                         inf.Success = True
                                     End If
 
@@ -565,8 +576,8 @@ TextMiner:
                                     Continue Do
                                 End If
                             End If
-                            ' This is reached after a release and also after the
-                            ' failed-confirmation QA path, so the source is deleted in both cases.
+                            ' Reached only after a text-mined release; the QA paths leave the
+                            ' loop before this point.
                             DeleteSourceFile(inf)
 
                         End If
@@ -599,23 +610,24 @@ TextMiner:
                                 WriteThreadLog("   ProcessBatch: NotMining with enhancements", 3)
                                 If ThreadSaveImagetoPDF(inf, filerenamestring, 1, PageCount, enhanceFile) Then
                                     BackupSourceFile(inf, MiningProps(_ThreadId))
-                                    ReleaseFile(inf, enhanceFile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-
-                                    inf.Success = True
-                                    DeleteSourceFile(inf)
+                                    If ReleaseFile(inf, enhanceFile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                        inf.Success = True
+                                        DeleteSourceFile(inf)
+                                    End If
                                 End If
                             ElseIf DocTypePropsArray(_ThreadId).StampBarcodes Then
                                 inf.LastSteps &= "StampBCode,"
                                 ' Releases the original source file with empty barcode and regex
                                 ' values.
-                                ReleaseFile(inf, inf.sourcefile, ReleaseResults, "", "", 1)
-                                inf.Success = True
-                                DeleteSourceFile(inf)
+                                If ReleaseFile(inf, inf.sourcefile, ReleaseResults, "", "", 1) Then
+                                    inf.Success = True
+                                    DeleteSourceFile(inf)
+                                End If
                             ElseIf Not inf.Success And Not MiningProps(_ThreadId).TextMining And Not MiningProps(_ThreadId).BarcodeMining Then
-                                ReleaseFile(inf, inf.PDFFile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1)
-
-                                inf.Success = True
-                                DeleteSourceFile(inf)
+                                If ReleaseFile(inf, inf.PDFFile, ReleaseResults, threadPages(1).Barcodes, threadPages(1).RegexResults, 1) Then
+                                    inf.Success = True
+                                    DeleteSourceFile(inf)
+                                End If
                             End If
                         End If
                     End If
@@ -645,8 +657,8 @@ TextMiner:
             DBUpdateDocumentLastStep(inf.GUIID, inf.LastSteps)
         Loop
         sw.Stop()
-        ' Same component display as the render time: hours are not shown.
-        NotifyStatus("--> Batch Finished at: " & Date.Now.ToShortTimeString & " Duration:" & sw.Elapsed.Minutes.ToString & " minutes, " & sw.Elapsed.Seconds.ToString & " secs")
+        ' Same display as the render time: whole hours count as minutes.
+        NotifyStatus("--> Batch Finished at: " & Date.Now.ToShortTimeString & " Duration:" & Math.Floor(sw.Elapsed.TotalMinutes).ToString & " minutes, " & sw.Elapsed.Seconds.ToString & " secs")
         NotifyStatus("-->Thread Finished")
         Thread.Sleep(1000)
         NotifyPending(files.Count.ToString)
