@@ -218,6 +218,19 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub PlainFileWhoseReleaseFailsKeepsItsSource()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        Dim scan As String = Path.Combine(inFolder, "scan.png")
+        MakePage(scan, "", "")
+        UseMariaDBAudit()
+        ' no cloud connection of that name: the release fails
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Plain", .SourceFolder = inFolder, .DestinationFolder = "CloudService:NoSuchStore",
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "", .FolderString = "", .WorkflowName = ""}, LoadProcessingSettings("none"))
+        Assert.True(File.Exists(scan))
+    End Sub
+
+    <Fact>
     Public Sub LicenceCheckRefusesAndLeavesTheSessionUnauthorized()
         ' a stored key goes to the licence server, which refuses it
         File.WriteAllLines(App_Path() & "licensefile.lic", {"ABCD-EFGH-IJKL-MNOP", ""})
