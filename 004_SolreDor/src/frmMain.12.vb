@@ -158,6 +158,7 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             WriteLog("    CSV/XML export failed: " & ex.Message, 1)
+            popupWarning("CSV/XML export failed: " + ex.Message)
 
         End Try
 
@@ -270,6 +271,7 @@ Partial Public Class frmMain
 
         Catch ex As Exception
             WriteLog("    CSV/XML save failed: " & ex.Message, 1)
+            popupWarning("CSV/XML save failed: " + ex.Message)
 
         End Try
 
@@ -404,12 +406,10 @@ Partial Public Class frmMain
                     Else
                         If EditableRegexValues(findex) <> "" Then
                             If Trim(inidata) <> "" Then
-                                ' An AutoIndex placeholder ends validation with success at once,
-                                ' so controls after this one are not checked for type, rule or
-                                ' required value.
+                                ' An AutoIndex placeholder skips the rule check for this control
+                                ' only.
                                 If IndexProps.AutoIndex = True And inidata.ToLower = "noocrvalue" Then
                                     'skip the test
-                                    Return True
                                 Else
                                     If IsValidExpression(EditableRegexValues(findex), inidata, refxmlname) = False Then
                                         Return False
@@ -597,6 +597,7 @@ Partial Public Class frmMain
 
         If imgWidth < left Then
             popupNotification("  Warning, OCR zone location is out of the pages boundary.")
+            _gdPictureImaging.ReleaseGdPictureImage(imgtemp)
             Return ""
         End If
 
