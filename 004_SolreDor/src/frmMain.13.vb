@@ -288,7 +288,7 @@ Partial Public Class frmMain
                 If strXMLName(j) <> "" Then
                     'replace filepath with field
                     If strRename.ToLower().Contains(strXMLName(j).ToLower()) Then
-                        strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "Then%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                        strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "%" & strXMLName(j), strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
 
                     End If
                     strRename = System.Text.RegularExpressions.Regex.Replace(strRename, "%field" & j.ToString & "(?!\d)", strXMLValue(j).Replace("$", "$$"), RegexOptions.IgnoreCase)
