@@ -537,7 +537,8 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            WriteLog("btnDocTypePrevious_Click: " & ex.Message, 1)
+            popupWarning(ex.Message)
         End Try
     End Sub
 
