@@ -9,7 +9,7 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Redacts every barcode region on every page and returns the total. On any exception it
-    ''' returns 0, the default Integer value.
+    ''' logs and shows the error and returns 0, the default Integer value.
     ''' </summary>
     Private Function RedactBarcodes(ByRef strTempFile As String, ByRef mypdf As GdPicture14.GdPicturePDF, strMask As String) As Integer
         Try
@@ -96,7 +96,9 @@ Partial Public Class frmMain
 
             popupNotification("    " & totalbarcodes.ToString & " Barcode(s) Redacted  on this document.")
             Return totalbarcodes
-        Catch
+        Catch ex As Exception
+            WriteLog("RedactBarcodes: " & ex.Message, 1)
+            popupWarning("RedactBarcodes: " & ex.Message)
         End Try
     End Function
 
@@ -138,7 +140,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-            WriteLog("PDFImageAddRedactRegion2: " & ex.Message, 1)
+            Throw
         End Try
 
 
@@ -222,6 +224,7 @@ Partial Public Class frmMain
                 InitialVisit = selectedPage
                 FinalVisit = selectedPage
                 pbarSearch.Visible = False
+                pbarSearch.Maximum = FinalVisit + 1
             End If
 
             If rbAllPages.Checked = True Or allpages = True Then
@@ -265,6 +268,7 @@ Partial Public Class frmMain
                             lvi.ToolTipText = IRServices(CurrentGDpage)
                             lstSearchResults.Items.Add(lvi)
                         Next
+                        _gdPictureImaging.ReleaseGdPictureImage(myImgHeap)
                         intTotalMatches += PageRedactions
                     End If
                 Next
@@ -338,15 +342,17 @@ Partial Public Class frmMain
 
                                 ThumbPages2.SetItemTag(CurrentGDpage - 1, ImgPageParts)
                                 CurrentDoc.CurrentPageTag = ImgPageParts
-                                totalRedactions += SearchRegex(inPhrase, inPattern, CurrentGDpage, allpages)
-                                intTotalMatches += totalRedactions
+                                PageRedactions = SearchRegex(inPhrase, inPattern, CurrentGDpage, allpages)
+                                totalRedactions += PageRedactions
+                                intTotalMatches += PageRedactions
 
                             End If
 
                         End If
                     ElseIf PageKind = "ocr" Or PageKind = "redactedocr" Or PageKind = "pdfocr" Then
-                        totalRedactions += SearchRegex(inPhrase, inPattern, CurrentGDpage, allpages)
-                        intTotalMatches += totalRedactions
+                        PageRedactions = SearchRegex(inPhrase, inPattern, CurrentGDpage, allpages)
+                        totalRedactions += PageRedactions
+                        intTotalMatches += PageRedactions
                     ElseIf PageKind = "text" Or PageKind = "pdftext" Then
                         ' Special Search Textbound words only:
 
@@ -368,6 +374,7 @@ Partial Public Class frmMain
                         For j = 0 To redactionResultsCount - 1
 
                             result_Count = 0
+                            thisOccurence = 1
                             ' Get Unique word redaction's count and use this as redacted values.
                             result_Count = GetSearchResultCount(CurrentGDpage, myOutput(j), chkCaseSensitive.Checked, IsWholeWord)
                             Dim last_search = GdViewer1.SearchText(CurrentGDpage, myOutput(j), thisOccurence, chkCaseSensitive.Checked, chkWholeWord.Checked, thisLeftPoint, thisTopPoint, thisWidth, thisheight)
@@ -430,7 +437,7 @@ Partial Public Class frmMain
                             last_search = GdViewer1.SearchText(newCount, "<Private>", lastOccurence, chkCaseSensitive.Checked, chkWholeWord.Checked, thisLeftPoint, thisTopPoint, thisWidth, thisheight)
                         End While
 
-                        lastOccurence = 0 ' reset for next pass
+                        lastOccurence = 1 ' reset for next pass
                         last_search = GdViewer1.SearchText(newCount, "<Pvt>", lastOccurence, chkCaseSensitive.Checked, chkWholeWord.Checked, thisLeftPoint, thisTopPoint, thisWidth, thisheight)
                         While last_search
                             MyRedactionColor = Color.LightGoldenrodYellow
@@ -510,7 +517,7 @@ Partial Public Class frmMain
 
             Dim CurrentTextPage = GdViewer1.GetPageText()
             ' A page with no text layer returns 0 before any list or highlight change.
-            If CurrentTextPage.Length = 0 Then Return 0
+            If CurrentTextPage.Length = 0 Then Me.Cursor = Cursors.Default : Return 0
 
             ' 51 slots, 0 to 50; GetRegexHits grows the array for more.
             Dim RegexList(50) As String
@@ -681,7 +688,7 @@ Partial Public Class frmMain
                 Dim fromGDpage = GdViewer1.CurrentPage
                 Dim usesPage As Integer = inPage
                 Dim thisOccurence As Integer = 1
-                thisOccurence = 0
+                thisOccurence = 1
                 While GdViewer1.SearchText(inPage, thisLine, thisOccurence, chkCaseSensitive.Checked, chkWholeWord.Checked, thisLeftPoint, thisTopPoint, thisWidth, thisheight)
                     AddSearchRegion(thisOccurence, thisLeftPoint, thisTopPoint, thisWidth, thisheight, thisOccurence = 1)    ' high= first
                     thisOccurence = thisOccurence + 1
