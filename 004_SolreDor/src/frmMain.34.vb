@@ -7,8 +7,8 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' Handles clicks from both the search and results trees, but always reads the selection from
-    ''' TreeGXSearch. The node's Tag is the file path. Its DataKeyString is pipe-delimited: field 0
+    ''' Handles clicks from both the search and results trees, reading the selection from the tree
+    ''' that raised the click. The node's Tag is the file path. Its DataKeyString is pipe-delimited: field 0
     ''' goes to lblSearchTitle.Tag and fields 1 onward go to the index controls. Any exception
     ''' resets the cursor and is shown.
     ''' </summary>
@@ -19,8 +19,8 @@ Partial Public Class frmMain
             Dim strFile, strDatakey As String
             Dim intField As Integer = 0
 
-            strFile = TreeGXSearch.SelectedNode.Tag
-            strDatakey = TreeGXSearch.SelectedNode.DataKeyString
+            strFile = sender.SelectedNode.Tag
+            strDatakey = sender.SelectedNode.DataKeyString
 
             If IRSession.Authorized = False Then
                 popupWarning("This license is not activated, Document viewing is disabled.")
@@ -70,10 +70,13 @@ Partial Public Class frmMain
                     lblIndexingPage.Text = "Page" + vbCrLf + "1 of " + GdViewerIndexing.PageCount.ToString
                 End If
 
-                ' The page count is taken from the file displayed above. This handler only ever
-                ' enables Next.
+                ' The page count is taken from the file displayed above. Display starts on page 1,
+                ' so Previous is disabled.
+                btnIndexPrevPage.Enabled = False
                 If GdViewerIndexing.PageCount > 1 Then
                     btnIndexNextPage.Enabled = True
+                Else
+                    btnIndexNextPage.Enabled = False
                 End If
                 blnIndexingTree = True
                 Me.Cursor = Cursors.Default
@@ -199,7 +202,7 @@ Partial Public Class frmMain
                 cmbNavigationFields.Visible = False
             End If
         Catch EX As Exception
-
+            popupWarning(EX.Message)
         End Try
     End Sub
 
@@ -290,7 +293,7 @@ Partial Public Class frmMain
 
             gboxSearchFilters.Visible = False
         Catch EX As Exception
-
+            popupWarning(EX.Message)
         End Try
     End Sub
     Private Sub RibbonTabIndex_Click(sender As Object, e As EventArgs) Handles RibbonTabIndex.Click
@@ -540,6 +543,7 @@ Partial Public Class frmMain
             btnSearchUpdate.Visible = False
             btnSearchUpdate.Enabled = False
         Catch ex As Exception
+            popupWarning(ex.Message)
         End Try
     End Sub
 
