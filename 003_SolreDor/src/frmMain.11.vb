@@ -221,8 +221,7 @@ Partial Public Class frmMain
             For intLoopCounter = 1 To FieldCount - 1
                 If strXMLName(intLoopCounter) <> "" Then
                     If strFileRename.ToLower.Contains(strXMLName(intLoopCounter).ToLower) Then
-                        ' file rename string contains the current field name and ThenThen so this is a "Then" statement and we need to gather the values from the 1st Then statement
-                        strFileRename = Regex.Replace(strFileRename, "ThenThen%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
+                        strFileRename = Regex.Replace(strFileRename, "%" & strXMLName(intLoopCounter), strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
                     End If
                     strFileRename = Regex.Replace(strFileRename, "%field" & intLoopCounter.ToString & "(?!\d)", strXMLValue(intLoopCounter).Replace("$", "$$"), RegexOptions.IgnoreCase)
                 End If
