@@ -133,6 +133,7 @@ Partial Public Class frmMain
             '/////////////////////////////////////////////////////////////////////////////
         Catch ex As Exception
             WriteLog("    CSV/XML export failed: " & ex.Message, 1)
+            popupWarning("CSV/XML export failed: " + ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -226,6 +227,7 @@ Partial Public Class frmMain
             End If
         Catch ex As Exception
             WriteLog("    CSV/XML save failed: " & ex.Message, 1)
+            popupWarning("CSV/XML save failed: " + ex.Message)
         End Try
     End Sub
 
@@ -354,13 +356,11 @@ Partial Public Class frmMain
                     Else
                         If EditableRegexValues(i) <> "" Then
                             If Trim(InVal) <> "" Then
-                                ' In auto-index mode a "noocrvalue" placeholder returns True for
-                                ' the whole form, so no later field is checked, required ones
-                                ' included.
+                                ' In auto-index mode a "noocrvalue" placeholder skips the rule
+                                ' check for this field only.
                                 If IndexProps.AutoIndex And InVal.ToLower = "noocrvalue" Then
-                                    Return True
-                                End If
-                                If Not IsValidExpression(EditableRegexValues(i), InVal, ctrlField) Then
+                                    'skip the test
+                                ElseIf Not IsValidExpression(EditableRegexValues(i), InVal, ctrlField) Then
                                     Return False
                                 End If
                             End If
@@ -528,6 +528,7 @@ Partial Public Class frmMain
         ' Only the left edge is checked against the page width.
         If PageWidth < zoneLeft Then
             popupNotification("  Warning, OCR zone location is out of the pages boundary.")
+            _gdPictureImaging.ReleaseGdPictureImage(HandleImage)
             Return OCRRegion
         End If
 
