@@ -125,6 +125,7 @@ Partial Public Class frmMain
       End If
     Catch ex As Exception
       ModuleComm.WriteLog("    CSV/XML export failed: " & ex.Message, 1)
+      popupWarning("CSV/XML export failed: " + ex.Message)
     End Try
   End Sub
   Private Sub SaveXMLCSV(ByVal InProps As ModuleStartUp.MiningDef,
@@ -210,6 +211,7 @@ Partial Public Class frmMain
 
     Catch ex As Exception
       ModuleComm.WriteLog("    CSV/XML save failed: " & ex.Message, 1)
+      popupWarning("CSV/XML save failed: " + ex.Message)
     End Try
   End Sub
 #End Region
@@ -330,13 +332,11 @@ Partial Public Class frmMain
             'check to see if it matches the regex
             If EditableRegexValues(i) <> "" Then
               If Trim(InValue) <> "" Then
-                ' With AutoIndex on, a "noocrvalue" entry returns True for the whole form, so the
-                ' controls after it are not checked, required ones included.
+                ' With AutoIndex on, a "noocrvalue" entry skips the rule check for this control
+                ' only.
                 If IndexProps.AutoIndex And InValue.ToLower = "noocrvalue" Then
-                  Return True
-                End If
-
-                If IsValidExpression(EditableRegexValues(i), InValue, tagValue) = False Then
+                  'skip the test
+                ElseIf IsValidExpression(EditableRegexValues(i), InValue, tagValue) = False Then
                   Return False
                 End If
               End If
@@ -519,6 +519,7 @@ skip:
     ' Only the zone's left edge is compared with the page width.
     If pageWidth < rectHDefLeft Then
       popupNotification("  Warning, OCR zone location is out of the pages boundary.")
+      _gdPictureImaging.ReleaseGdPictureImage(imageTemp)
       Return ""
     End If
 
