@@ -137,14 +137,14 @@ Partial Public Class frmMain
                         ' The detected orientation is undone by turning the opposite way: 90 is
                         ' corrected with Rotate270 and 270 with Rotate90.
                         _gdPictureImaging.Rotate(mvarrenderpage, Drawing.RotateFlipType.Rotate270FlipNone)
-                        popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                        popupNotification("   Rotated page " & intCurrentPage.ToString & " 90 degrees")
                     ElseIf mvarrotaion = 180 Then
                         _gdPictureImaging.Rotate(mvarrenderpage, Drawing.RotateFlipType.Rotate180FlipNone)
-                        popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                        popupNotification("   Rotated page " & intCurrentPage.ToString & " 180 degrees")
 
                     ElseIf mvarrotaion = 270 Then
                         _gdPictureImaging.Rotate(mvarrenderpage, Drawing.RotateFlipType.Rotate90FlipNone)
-                        popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                        popupNotification("   Rotated Page " & intCurrentPage.ToString & " 270 degrees")
                     End If
 
                 End If
@@ -155,7 +155,8 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            WriteLog("btnDocTypePrevious_Click: " & ex.Message, 1)
+            popupWarning(ex.Message)
         End Try
     End Sub
     ''' <summary>
