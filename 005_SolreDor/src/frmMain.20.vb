@@ -247,9 +247,8 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-            ' Any failure ends the handler quietly. Viewer and controls keep whatever state they
-            ' reached.
-            Return
+            ModuleComm.WriteLog("btnDocTypePrevious_Click: " & ex.Message, 1)
+            popupWarning(ex.Message)
         End Try
 
     End Sub
