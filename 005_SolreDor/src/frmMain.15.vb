@@ -199,13 +199,13 @@ Partial Public Class frmMain
                         ' including 0 when GetStat is not OK, leaves the page as it is.
                         If dblAngle = 90 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate270FlipNone)
-                            popupNotification("   Rotated page " & Keys.I.ToString & " 90 degrees")
+                            popupNotification("   Rotated page " & intCurrentPage.ToString & " 90 degrees")
                         ElseIf dblAngle = 180 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate180FlipNone)
-                            popupNotification("   Rotated page " & Keys.I.ToString & " 180 degrees")
+                            popupNotification("   Rotated page " & intCurrentPage.ToString & " 180 degrees")
                         ElseIf dblAngle = 270 Then
                             _gdPictureImaging.Rotate(mvarrenderpage, System.Drawing.RotateFlipType.Rotate90FlipNone)
-                            popupNotification("   Rotated Page " & Keys.I.ToString & " 270 degrees")
+                            popupNotification("   Rotated Page " & intCurrentPage.ToString & " 270 degrees")
                         End If
 
                         _document.DiscardOcrResult()
