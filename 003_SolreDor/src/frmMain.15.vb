@@ -243,8 +243,11 @@ Partial Public Class frmMain
                     GdViewerIndexing.DisplayFromFile(strFilePath)
                     lblIndexingPage.Text = "Page" & vbCrLf & "1 of " & GdViewerIndexing.PageCount.ToString
                 End If
+                btnIndexPrevPage.Enabled = False
                 If GdViewerIndexing.PageCount > 1 Then
                     btnIndexNextPage.Enabled = True
+                Else
+                    btnIndexNextPage.Enabled = False
                 End If
                 blnIndexingTree = True
                 Me.Cursor = Cursors.Default
