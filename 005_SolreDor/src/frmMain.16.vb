@@ -301,9 +301,9 @@ Partial Public Class frmMain
                     GdViewerIndexing.DisplayFromFile(value)
                     lblIndexingPage.Text = "Page" & vbCrLf & "1" & " of " & GdViewerIndexing.PageCount.ToString
                 End If
-                ' Next is only ever enabled here. A one-page file keeps whatever state the button
-                ' already had.
-                If GdViewerIndexing.PageCount > 1 Then btnIndexNextPage.Enabled = True
+                ' Display starts on page 1, so Previous is disabled and Next follows the page count.
+                btnIndexPrevPage.Enabled = False
+                btnIndexNextPage.Enabled = GdViewerIndexing.PageCount > 1
 
                 ' Set only when the file was found.
                 blnIndexingTree = True
