@@ -639,9 +639,9 @@ Partial Public Class clsWorkerThread
                                         newLstv.SubItems.Add(intFoundCount.ToString)
                                         'Add it to the infractions listview!
                                         lvInfractions.Items.Add(newLstv)
-                                        ' The occurrence counter restarts at 0 for each hit that
+                                        ' The occurrence counter restarts at 1 for each hit that
                                         ' is listed.
-                                        charPosInString = 0
+                                        charPosInString = 1
                                         While myGDPDF.SearchText(newLstv.Tag, charPosInString, False, True, True, x0, y0, x1, y1)
 
                                             If tmport.ToLower.Contains("redact") Then
