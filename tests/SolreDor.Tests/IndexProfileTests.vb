@@ -171,6 +171,40 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>With auto-index on, a field holding the no-OCR placeholder does not end the checks: an empty required field after it still stops the indexing.</summary>
+    <Fact>
+    Public Sub AnAutoIndexPlaceholderLeavesTheRequiredFieldsAfterItChecked()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = ""
+        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb"
+        Assert.True(InsertRecord("UPDATE dbindex SET RegexRule='^[A-Z]+$' WHERE IndexName='" & profile & "' AND FieldName='Client'", conn, "access", resp), resp)
+        Assert.True(InsertRecord("UPDATE dbindex SET Required=Yes WHERE IndexName='" & profile & "' AND FieldName='DocDate'", conn, "access", resp), resp)
+        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Directory.CreateDirectory(dest)
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.txtDocTypeDestFolder.Text = dest
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          f.chkAutoIndex.Checked = True
+                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "NoOCRValue"
+                          f.btnIndexDoc2.PerformClick()
+                          Assert.Empty(Directory.GetFiles(dest))
+                          Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("required fields"))), String.Join(" / ", Shown))
+                      End Using
+                  End Sub)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+            File.Delete(pdf)
+            Directory.Delete(dest, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ASearchListsTheDocumentsIndexedWithAValue()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), client As String = "Acme " & profile, found As New List(Of String)
