@@ -157,8 +157,12 @@ Partial Public Class clsWorkerThread
                     mvarBarcodeResult = ""
                     mvarBCType = ""
                     mvarBarcodePosition = ""
+                    mvarConfidence = ""
                 Else
                     mvarBarcodeResult = ""
+                    mvarBCType = ""
+                    mvarBarcodePosition = ""
+                    mvarConfidence = ""
                 End If
                 Dim sFilteredBarcodes As String
                 'get all barcodes found
