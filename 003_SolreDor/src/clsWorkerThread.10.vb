@@ -145,10 +145,14 @@ Partial Public Class clsWorkerThread
 
                 If ScannedBbarcodeCount > 0 Then
                     mvarBarcodeResult = ""
+                    mvarBCType = ""
+                    mvarBarcodePosition = ""
+                    mvarConfidence = ""
                 Else
                     mvarBarcodeResult = ""
                     mvarBCType = ""
                     mvarBarcodePosition = ""
+                    mvarConfidence = ""
                 End If
 
                 ' This first pass only decides whether the page has any acceptable barcode. When
