@@ -167,6 +167,7 @@ Partial Public Class clsWorkerThread
                     mvarBarcodeResult = ""
                     mvarBCType = ""
                     mvarBarcodePosition = ""
+                    mvarConfidence = ""
                 Else
                     mvarBarcodeResult = ""
                     ' Reader results are 1-based, 1 to BarCount. Values are joined with "|" only
@@ -595,8 +596,8 @@ Partial Public Class clsWorkerThread
     ''' returnarray. Any failure returns 0.
     ''' </summary>
     Public Function PDFFindinPDF(inDocGUID As String, doctype As String, InScript As String, inExpression As String, ByRef inPDF As GdPicturePDF, inPage As Integer, ByRef textarray As String(), ByRef replacearray As String(), strReplaceMask As String) As Integer
+        Dim outPDF0 As New GdPicture14.GdPicturePDF
         Try
-            Dim outPDF0 As New GdPicture14.GdPicturePDF
             Dim tmpPage As String = ModCCP.Temp_Path() & inDocGUID & "clonedpage" & inPage.ToString & ".pdf"
             Dim tmpReplacepage As String = ModCCP.Temp_Path() & inDocGUID & "Replacepage" & inPage.ToString & ".pdf"
             Dim returnarray(999) As String
@@ -699,6 +700,8 @@ CHRDLG:
             NotifyError("    PDFFindinPDF" & ex.Message)
 
             Return 0
+        Finally
+            outPDF0.Dispose()
         End Try
 
     End Function
@@ -716,6 +719,7 @@ CHRDLG:
 
             PageSTring = inPDF.GetPageText()
             If intype.ToLower.Contains("gender") Then blnSearchWholeWord = True
+            If intype.ToLower.Contains("gender") Then inpattern = "(?<!\w)(?:" & inpattern & ")(?!\w)"
 
             ' Searching all pages selects pages 1 to the last on inPDF, and the last page stays
             ' selected afterwards. Otherwise the currently selected page is counted as page 1.
