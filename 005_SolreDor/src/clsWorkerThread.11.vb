@@ -167,8 +167,8 @@ Partial Public Class clsWorkerThread
    ByVal InScript As String, _
         ByVal inExpression As String, ByRef inPDF As GdPicture14.GdPicturePDF, ByVal inPage As Integer, ByRef textarray() As String, ByRef replacearray() As String, ByVal strReplaceMask As String) As Integer
         Dim counter As Integer = 0
+        Dim ModPDf As New GdPicture14.GdPicturePDF
         Try
-            Dim ModPDf As New GdPicture14.GdPicturePDF
             ' The document GUID and page number in the name keep temp files of different documents
             ' and pages apart.
             Dim ClonedFileName As String = ModCCP.Temp_Path & inDocGUID & "clonedpage" & inPage.ToString & ".pdf"
@@ -247,6 +247,8 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("    PDFFindinPDF" & ex.Message)
             Return 0
+        Finally
+            ModPDf.Dispose()
         End Try
     End Function
 
@@ -262,6 +264,7 @@ Partial Public Class clsWorkerThread
             'some descriptors are searched as whole terms
             If intype.ToLower.Contains("gender") Then
                 blnSearchWholeWord = True
+                inpattern = "(?<!\w)(?:" & inpattern & ")(?!\w)"
             End If
             Dim Resultcount As Integer
             If SearchAllPages Then
