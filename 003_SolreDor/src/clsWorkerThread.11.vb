@@ -122,8 +122,8 @@ Partial Public Class clsWorkerThread
     ''' hit on the page.
     ''' </summary>
     Public Function PDFFindinPDF(inDocGUID As String, doctype As String, InScript As String, ByVal inExpression As String, ByRef inPDF As GdPicture14.GdPicturePDF, inPage As Integer, ByRef textarray() As String, ByRef replacearray() As String, strReplaceMask As String) As Integer
+        Dim TestPDF As New GdPicture14.GdPicturePDF
         Try
-            Dim TestPDF As New GdPicture14.GdPicturePDF
             ' The document GUID and page number in the name keep clones of different documents and
             ' pages from overwriting each other in the temp folder.
             Dim strPDFCloneName As String = ModCCP.Temp_Path() & inDocGUID & "clonedpage" & inPage.ToString & ".pdf"
@@ -218,6 +218,8 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("    PDFFindinPDF" & ex.Message)
             Return 0
+        Finally
+            TestPDF.Dispose()
         End Try
     End Function
     Public Function PDFImageGetRegexHitCount(ByRef inPDF As GdPicture14.GdPicturePDF, ByVal intype As String, ByVal inpattern As String, ByVal inPage As Integer, ByRef MyListView As ListView, ByRef SearchAllPages As Boolean, ByVal blnSearchWholeWord As Boolean) As Integer
@@ -229,6 +231,7 @@ Partial Public Class clsWorkerThread
             lstrSearchtext = inPDF.GetPageText
             If intype.ToLower.Contains("gender") Then
                 blnSearchWholeWord = True
+                inpattern = "(?<!\w)(?:" & inpattern & ")(?!\w)"
             End If
 
             'search the entire document when searching for lastname in full name or company names without first,last
@@ -381,6 +384,10 @@ Partial Public Class clsWorkerThread
     Public Function OCRNicom(ByVal inFile As String, OutputFilePath As String) As Boolean
         Dim z As Boolean = True
         InitializeNicomSoft()
+        If NsOCR Is Nothing Then
+            WriteThreadLog("Error creating OCR engine", 1)
+            Return False
+        End If
         Dim result As Integer = NsOCR.Img_LoadFile(ImgObj, inFile)
         ' A nonzero load result counts as failure, and the image is unloaded before returning.
         If result <> 0 Then
