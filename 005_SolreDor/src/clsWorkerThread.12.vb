@@ -27,6 +27,10 @@ Partial Public Class clsWorkerThread
         Dim i As Integer
 
         InitializeNicomSoft()
+        If NsOCR Is Nothing Then
+            WriteThreadLog("Error creating OCR engine", 1)
+            Return False
+        End If
         i = NsOCR.Img_LoadFile(ImgObj, inFile)
 
         If i <> 0 Then
@@ -127,8 +131,16 @@ Partial Public Class clsWorkerThread
         Dim i As Integer
 
         Try
-            ' Both handles are cleared first, so the block below runs on every call and a new
-            ' engine and config object are created each time.
+            ' Objects from an earlier call are destroyed and both handles cleared first, so the
+            ' block below runs on every call and a new engine and config object are created each time.
+            If NsOCR IsNot Nothing Then
+                If ImgObj <> Nothing Then NsOCR.Img_Destroy(ImgObj)
+                If OcrObj <> Nothing Then NsOCR.Ocr_Destroy(OcrObj)
+                If SvrObj <> Nothing Then NsOCR.Svr_Destroy(SvrObj)
+                SvrObj = Nothing
+                If CfgObj <> Nothing Then NsOCR.Cfg_Destroy(CfgObj)
+                NsOCR.Engine_Uninitialize()
+            End If
             CfgObj = Nothing
             ImgObj = Nothing
 
@@ -158,6 +170,7 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
 
             Dim newline As String = vbCrLf
+            NsOCR = Nothing
 
             MessageBox.Show("Cannot create OCR instance. Possible reasons:" & newline & _
             " OCR dll is missing." & newline & _
