@@ -47,6 +47,7 @@ Partial Public Class clsWorkerThread
                 DBAddException("NicomOSR", "OCRObjects", "InitializeNicomSoft", "Error creating Image Object")
             End If
         Catch ex As Exception
+            NsOCR = Nothing
             Dim NL As String = Chr(13) & Chr(10)
             Dim msg As String = "Cannot create OCR instance. Possible reasons:" & NL _
                 & " OCR dll is missing." & NL _
