@@ -180,6 +180,10 @@ Partial Public Class clsWorkerThread
         Dim lResult As Integer
 
         InitializeNicomSoft()
+        If ModDB.NsOCR Is Nothing Then
+            WriteThreadLog("Error creating OCR engine", 1)
+            Return False
+        End If
 
         lResult = ModDB.NsOCR.Img_LoadFile(ModDB.ImgObj, inFile)
         If lResult <> 0 Then
@@ -323,6 +327,7 @@ Partial Public Class clsWorkerThread
                 Exit Sub
             End If
         Catch ex As Exception
+            ModDB.NsOCR = Nothing
             Dim CRLF As String = vbCrLf
             MessageBox.Show("Cannot create OCR instance. Possible reasons:" + CRLF + " OCR dll is missing." + CRLF + " -The OCR dll was not registered with Regsvr32.")
         End Try
