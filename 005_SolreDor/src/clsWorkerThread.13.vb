@@ -84,7 +84,7 @@ Partial Public Class clsWorkerThread
 
 
             If InStr(outStr, "%utctime", CompareMethod.Text) > 0 Then
-                Timestr = Format(DateTime.UtcNow, "HH:mm:ss")
+                Timestr = Format(DateTime.UtcNow, "HHmmss")
                 outStr = Replace(outStr, "%utctime", Timestr, 1, -1, CompareMethod.Text)
                 WildCardReplaced = WildCardReplaced + 1
             End If
@@ -266,11 +266,11 @@ Partial Public Class clsWorkerThread
         Try
             Dim ProgramFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
             Dim parms As New StringBuilder
-            parms.Append("MailTo:")
+            parms.Append("MailTo:" & sendto)
 
-            parms.Append("?Body=PDF Composer email.  Please attach the file: %0d%0a%0d%0a")
-            parms.Append(ControlChars.CrLf)
-            parms.Append("attachment=" & SendFile)
+            parms.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
+            parms.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            parms.Append("&attachment=" & SendFile)
 
 
             System.Diagnostics.Process.Start(parms.ToString)
@@ -314,7 +314,7 @@ Partial Public Class clsWorkerThread
             SmtpMail.Credentials = New System.Net.NetworkCredential("account@sender.example", "<SMTP_PASSWORD>")
             SmtpMail.EnableSsl = True
             SmtpMail.Send(message)
-            System.Windows.Forms.MessageBox.Show("mail Send")
+            NotifyStatus("mail Send")
             Return True
 
         Catch ex As Exception
@@ -418,6 +418,8 @@ Partial Public Class clsWorkerThread
         End Try
     End Function
 
+    Friend Shared ReadOnly ThreadLogLock As New Object
+
     ''' <summary>
     ''' Appends to one file per day, with separate names for service and interactive runs. A level
     ''' of 0 turns logging off. Messages above the configured level are dropped. Errors are
@@ -446,11 +448,13 @@ Partial Public Class clsWorkerThread
                 Directory.CreateDirectory(LogPath)
             End If
 
-            Dim writer As StreamWriter = New StreamWriter(LogPath & "\" & sFileName, True)
-            strText = Format(Now, "hh:mm:ss") & ": " & strText
+            SyncLock ThreadLogLock
+                Dim writer As StreamWriter = New StreamWriter(LogPath & "\" & sFileName, True)
+                strText = Format(Now, "hh:mm:ss") & ": " & strText
 
-            writer.WriteLine(strText)
-            writer.Close()
+                writer.WriteLine(strText)
+                writer.Close()
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
