@@ -60,7 +60,7 @@ Partial Public Class clsWorkerThread
                 MiningProps(_ThreadId).SplitCount += 1
             End If
             If InStr(GetThreadOutputString, "%utctime", vbTextCompare) > 0 Then
-                Dim tmString As String = Format(DateTime.UtcNow, "HH:mm:ss")
+                Dim tmString As String = Format(DateTime.UtcNow, "HHmmss")
                 GetThreadOutputString = Replace(GetThreadOutputString, "%utctime", tmString,,, vbTextCompare)
                 replacecount += 1
             End If
@@ -232,10 +232,10 @@ Partial Public Class clsWorkerThread
             Dim strAppPath As String
             strAppPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles)
             Dim arguments As New StringBuilder
-            arguments.Append("MailTo:")
-            arguments.Append("?Body=PDF Composer email.  Please attach the file: %0d%0a%0d%0a")
-            arguments.Append(vbCrLf)
-            arguments.Append("attachment=" + SendFile)
+            arguments.Append("MailTo:" & sendto)
+            arguments.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
+            arguments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            arguments.Append("&attachment=" + SendFile)
 
             ' The mailto URI is handed to the shell's default mail handler. True means only that
             ' the process started, not that any mail was sent. %0d%0a is a URL-encoded line break.
@@ -267,7 +267,7 @@ Partial Public Class clsWorkerThread
             smtp.Credentials = New System.Net.NetworkCredential("YOUR_GMAIL_ADDRESS", "YOUR_GMAIL_PASSWORD")
             smtp.EnableSsl = True
             smtp.Send(msg)
-            MessageBox.Show("mail Send")
+            NotifyStatus("mail Send")
             Return True
         Catch ex As Exception
             Return False
@@ -349,6 +349,8 @@ Partial Public Class clsWorkerThread
             If _message IsNot Nothing Then _message.Dispose()
         End Try
     End Function
+    Friend Shared ReadOnly ThreadLogLock As New Object
+
     ''' <summary>
     ''' Level 0 disables logging. A message is also dropped when its LogLevel is above the
     ''' configured level; with loggingLevel 2, a level-3 message is skipped. Each day writes to its
@@ -375,10 +377,12 @@ Partial Public Class clsWorkerThread
             Dim sFilePath As String = BackupFolder + "\" + LogFileName
 
             ' The writer opens in append mode and creates the day's file if it does not exist yet.
-            Dim fs As IO.TextWriter = New IO.StreamWriter(sFilePath, True)
-            strText = Format(Now(), "hh:mm:ss") + ": " + strText
-            fs.WriteLine(strText)
-            fs.Close()
+            SyncLock ThreadLogLock
+                Dim fs As IO.TextWriter = New IO.StreamWriter(sFilePath, True)
+                strText = Format(Now(), "hh:mm:ss") + ": " + strText
+                fs.WriteLine(strText)
+                fs.Close()
+            End SyncLock
 
         Catch ex As Exception
 
