@@ -225,7 +225,7 @@ Partial Public Class clsWorkerThread
             Dim M As Integer
 
             If InStr(MainOCRSet, "%utctime", CompareMethod.Text) > 0 Then
-                FW3_HMS = Format(Now.ToUniversalTime(), "HH:mm:ss")
+                FW3_HMS = Format(Now.ToUniversalTime(), "HHmmss")
                 MainOCRSet = Replace(MainOCRSet, "%utctime", FW3_HMS, 1, -1, CompareMethod.Text)
                 M = M + 1
             End If
@@ -388,12 +388,12 @@ Partial Public Class clsWorkerThread
             Dim programFiles As String = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
 
             Dim sb As New StringBuilder
-            sb.Append("MailTo:")
-            ' %0d%0a is an encoded CR LF, so the body starts with a line and then a blank
-            ' line.
-            sb.Append("?Body=PDF Composer email.  Please attach the file: %0d%0a%0d%0a")
-            sb.Append(vbNewLine)
-            sb.Append("attachment=" + SendFile)
+            sb.Append("MailTo:" & sendto)
+            sb.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
+            ' %0d%0a is an encoded CR LF, so the given body is followed by a blank line, then a line
+            ' and a blank line.
+            sb.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            sb.Append("&attachment=" + SendFile)
             ' This opens a mailto URI with the default mail handler. True means the handler
             ' started, not that mail was sent.
             System.Diagnostics.Process.Start(sb.ToString)
@@ -411,7 +411,7 @@ Partial Public Class clsWorkerThread
     Public Function sendGmail(sendfile As String, txtemailTo As String, txtemailSubject As String, txtbody As String) As Boolean
         Try
             Using mail As New MailMessage()
-            Dim smtp As New SmtpClient("smtp.gmail.com") 'create object smtp of gmail
+            Using smtp As New SmtpClient("smtp.gmail.com") 'create object smtp of gmail
             mail.From = New MailAddress("info@sender.example") 'this message from
             mail.To.Add(txtemailTo) 'this msg sent to
             mail.Subject = txtemailSubject
@@ -431,8 +431,9 @@ Partial Public Class clsWorkerThread
             smtp.Credentials = New Net.NetworkCredential("YOUR_GMAIL_USER", "YOUR_GMAIL_PASSWORD")
             smtp.EnableSsl = True
             smtp.Send(mail)
-            MessageBox.Show("mail Send")
+            NotifyStatus("mail Send")
             Return True
+            End Using
             End Using
         Catch ex As Exception
             ' Failures here are not logged; the caller only sees False.
@@ -535,6 +536,8 @@ Partial Public Class clsWorkerThread
     End Function
 
 
+    Friend Shared ReadOnly ThreadLogLock As New Object
+
     Public Shared Sub WriteThreadLog(strText As String, Optional LogLevel As Integer = 1)
         Try
             ' Logging level 0 turns logging off. Otherwise a message is written only when its
@@ -558,10 +561,12 @@ Partial Public Class clsWorkerThread
             End If
             ' The writer appends and is closed after each line, so the file is not held open
             ' between calls.
-            Dim FS As New StreamWriter(MidPath & "\" & locFilename, True)
-            strText = Format(Now(), "hhmmss") & ": " & strText
-            FS.WriteLine(strText)
-            FS.Close()
+            SyncLock ThreadLogLock
+                Dim FS As New StreamWriter(MidPath & "\" & locFilename, True)
+                strText = Format(Now(), "hhmmss") & ": " & strText
+                FS.WriteLine(strText)
+                FS.Close()
+            End SyncLock
 
         Catch ex As Exception
 
