@@ -115,15 +115,15 @@ Public Class frmEmail
             Dim strAttachments As New Text.StringBuilder
 
 
-            strAttachments.Append("MailTo:")
+            strAttachments.Append("MailTo:" & sendto)
+            strAttachments.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
             ' Add the body of the email
-            strAttachments.Append("?Body=PDF Composer email.  Please attach the file: %0d%0a%0d%0a")
-            strAttachments.Append(vbCrLf)
+            strAttachments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
 
-            strAttachments.Append("attachment=" & SendFile)
+            strAttachments.Append("&attachment=" & SendFile)
 
             ' The mailto URI is handed to the shell's default mail handler. True means only that
-            ' the handler started; sendto, body, subject and the CC text are not put in the URI.
+            ' the handler started; the CC text is not put in the URI.
             System.Diagnostics.Process.Start(strAttachments.ToString)
             Return True
 
