@@ -138,7 +138,7 @@ Public Class frmEmail
 
     End Sub
     ''' <summary>
-    ''' Opens a mailto: URI with the shell's default handler. Only SendFile goes into the URI. True
+    ''' Opens a mailto: URI with the shell's default handler. The CC text does not go into the URI. True
     ''' means the handler started, not that mail was sent.
     ''' </summary>
     Private Function SendsmtpMail(ByVal SendFile As String, ByVal blnEnableSSL As Boolean, ByVal sendto As String, body As String, subject As String, strEmailFrom As String, strCC As String) As Boolean
@@ -148,13 +148,13 @@ Public Class frmEmail
             Dim comspec As String = System.Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles)
 
             Dim myBuilder = New System.Text.StringBuilder()
-            myBuilder.Append("MailTo:")
+            myBuilder.Append("MailTo:" & sendto)
+            myBuilder.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
             ' %0d%0a is a URL-encoded CR LF, so the body gets two line breaks before the
             ' attachment line.
-            myBuilder.Append("?Body=PDF Composer email.  Please attach the file: " _
+            myBuilder.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " _
                              & "%0d%0a%0d%0a")
-            myBuilder.Append(vbCrLf)
-            myBuilder.Append("attachment=" & SendFile)
+            myBuilder.Append("&attachment=" & SendFile)
 
             ' Opening a URI string uses shell execution in .NET Framework. If no mail handler is
             ' registered this throws, and the catch returns False.
