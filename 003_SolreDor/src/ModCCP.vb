@@ -1195,7 +1195,7 @@ Module ModCCP
         ' [page] always becomes "1"; only %page uses locPageCount.
         tmpInString = Replace(tmpInString, "[page]", "1", , , CompareMethod.Text)
         If InStr(tmpInString, "%utctime", CompareMethod.Text) > 0 Then
-            strCurrMinute = Format(Now(), "HH:mm:ss")
+            strCurrMinute = Format(DateTime.UtcNow, "HHmmss")
             tmpInString = Replace(tmpInString, "%utctime", strCurrMinute, , , CompareMethod.Text)
             replaceCount += 1
         End If
