@@ -1177,7 +1177,7 @@ Module ModCCP
         ' "[page]" is always "1", while "%page" takes locPageCount.
         strOutput = Replace(strOutput, "[page]", "1", 1, -1, CompareMethod.Text)
         If InStr(strOutput, "%utctime", CompareMethod.Text) > 0 Then
-            strTime = Format(Now, "HH:mm:ss")
+            strTime = Format(DateTime.UtcNow, "HHmmss")
             strOutput = Replace(strOutput, "%utctime", strTime, 1, -1, CompareMethod.Text)
             intReplaced += 1
         End If
