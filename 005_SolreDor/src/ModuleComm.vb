@@ -175,10 +175,12 @@ Module ModuleComm
                 IO.Directory.CreateDirectory(LogFolder)
             End If
 
-            Dim objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
-            strText = Format(Now, "HH:mm:ss") & ": " & strText
-            objWriter.WriteLine(strText)
-            objWriter.Close()
+            SyncLock clsWorkerThread.ThreadLogLock
+                Dim objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
+                strText = Format(Now, "HH:mm:ss") & ": " & strText
+                objWriter.WriteLine(strText)
+                objWriter.Close()
+            End SyncLock
 
         Catch ex As Exception
             If reportedProblem = False Then
