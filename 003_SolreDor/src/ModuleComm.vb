@@ -194,10 +194,12 @@ Module ModuleComm
                     IO.Directory.CreateDirectory(LogDir)
                 End If
                 Dim LogPath As String = LogDir & "\" & LogFile
-                Dim writer As TextWriter = New StreamWriter(LogPath, True)
-                strText = Format(Now, "HH:mm:ss") & ": " & strText
-                writer.WriteLine(strText)
-                writer.Close()
+                SyncLock clsWorkerThread.ThreadLogLock
+                    Dim writer As TextWriter = New StreamWriter(LogPath, True)
+                    strText = Format(Now, "HH:mm:ss") & ": " & strText
+                    writer.WriteLine(strText)
+                    writer.Close()
+                End SyncLock
             End If
         Catch ex As Exception
             'ignore this - just another failure to log
