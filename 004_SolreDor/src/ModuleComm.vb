@@ -164,10 +164,12 @@ Module ModuleComm
             If Not Directory.Exists(logfolder) Then
                 Directory.CreateDirectory(logfolder)
             End If
-            Dim sw As StreamWriter = New StreamWriter(logfolder & "\" & logfile, True)
-            strText = Format(Now, "HHmmss") & ": " & strText
-            sw.WriteLine(strText)
-            sw.Close()
+            SyncLock clsWorkerThread.ThreadLogLock
+                Dim sw As StreamWriter = New StreamWriter(logfolder & "\" & logfile, True)
+                strText = Format(Now, "HHmmss") & ": " & strText
+                sw.WriteLine(strText)
+                sw.Close()
+            End SyncLock
         Catch ex As Exception
             If reportedProblem = False Then
                 DevComponents.DotNetBar.Controls.DesktopAlert.Show("Your license is active.", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, eDesktopAlertColor.Green,
