@@ -88,6 +88,16 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub GenderPatternFindsWholeWordsOnly()
+        Dim pdf As New GdPicture14.GdPicturePDF
+        pdf.LoadFromFile(ComposerJobTests.MakePdf(Path.Combine(NewFolder(), "record.pdf"), "Gender: male, spouse female"))
+        Dim hits As New System.Windows.Forms.ListView
+        Assert.Equal(1, New clsWorkerThread(1).PDFImageGetRegexHitCount(pdf, "gender", "male", 1, hits, True, False))
+        Assert.Equal("male", hits.Items(0).Text)
+        pdf.CloseDocument()
+    End Sub
+
+    <Fact>
     Public Sub WorkerReleasesABarcodedPageUnderItsBarcodeAndCountsItCompleted()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
