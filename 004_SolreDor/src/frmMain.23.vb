@@ -320,7 +320,7 @@ Partial Public Class frmMain
                         pdfTest.LoadFromFile(strFilename, False)
                         pdfTest.GetStat()
                         If pdfTest.IsEncrypted Then
-                            If GetPassword3Tries(GDcurrentPDF) = False Then
+                            If GetPassword3Tries(pdfTest) = False Then
                                 Exit Sub
                             End If
                         End If
@@ -407,7 +407,7 @@ Partial Public Class frmMain
                     If DocumentPDF.LoadFromFile(strTempFlenm, False) = GdPictureStatus.OK Then
                         If DocumentPDF.IsEncrypted Then
                             If CurrentDoc.DocPassword.Length = 0 Then
-                                If GetPassword3Tries(GDcurrentPDF) = False Then
+                                If GetPassword3Tries(DocumentPDF) = False Then
                                     Exit Sub
                                 End If
                             Else
