@@ -64,7 +64,7 @@ Partial Public Class frmMain
                         gdPDF.GetStat()
                         ' For an encrypted PDF the insert is abandoned unless the password prompt
                         ' succeeds.
-                        If gdPDF.IsEncrypted() AndAlso Not GetPassword3Tries(GDcurrentPDF) Then
+                        If gdPDF.IsEncrypted() AndAlso Not GetPassword3Tries(gdPDF) Then
                             Me.Cursor = Cursors.Default
                             Exit Sub
                         End If
