@@ -498,7 +498,7 @@ Partial Public Class frmMain
                     GetZoneLocations(zoneString, zoneLeft, zoneTop, zoneWidth, zoneheight, pageNum)
                     _gdPictureImaging.SelectPage(m_currentImage, pageNum)
                 Else
-                    _gdPictureImaging.SelectPage(m_currentImage, 1)
+                    _gdPictureImaging.SelectPage(m_currentImage, pageNum)
                 End If
 
                 ' Free the previous clip before a new one replaces the handle.
