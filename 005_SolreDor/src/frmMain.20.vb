@@ -614,7 +614,7 @@ Partial Public Class frmMain
                     GetZoneLocations(zonelocation, zonex, zoney, zoneh, zonew, currentPage)
                     _gdPictureImaging.SelectPage(m_currentImage, currentPage)
                 Else
-                    _gdPictureImaging.SelectPage(m_currentImage, 1)
+                    _gdPictureImaging.SelectPage(m_currentImage, currentPage)
                 End If
 
                 ' The previous clip is released before it is replaced. ocrClip.tif in the
