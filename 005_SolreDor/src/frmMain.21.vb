@@ -228,6 +228,7 @@ Partial Public Class frmMain
             ' Every filter below works on a clone, so changing a setting never stacks on the
             ' result of the previous run.
             Dim newimage As Integer = _gdPictureImaging.CreateClonedGdPictureImage(m_thresholdedimage)
+            Static previewImage As Integer
 
             If chkPerformAdaptiveCleanup.Checked Then
                 If chkSettingsSimpleThresholding.Checked Then
@@ -264,6 +265,8 @@ Partial Public Class frmMain
             End If
 
             GdViewerEnhanceAfter.Clear()
+            If previewImage <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(previewImage)
+            previewImage = newimage
             ' A clone that failed gives 0. The After viewer then stays cleared.
             If newimage > 0 Then
                 GdViewerEnhanceAfter.DisplayFromGdPictureImage(newimage)
@@ -517,6 +520,7 @@ Partial Public Class frmMain
             ' This replaces m_thresholdedimage with a fresh clone of m_currentImage. Because the
             ' value is then nonzero, dfLoadEnhancementResults later starts from this clone instead
             ' of reloading the sample file.
+            If m_thresholdedimage <> 0 Then _gdPictureImaging.ReleaseGdPictureImage(m_thresholdedimage)
             m_thresholdedimage = _gdPictureImaging.CreateClonedGdPictureImage(m_currentImage)
 
             ' A clone that fails returns 0. The exit happens before the cursor is changed, so
@@ -540,7 +544,7 @@ Partial Public Class frmMain
                 _gdPictureImaging.ConvertTo1BppAT(m_thresholdedimage, sldSettingsThreshold.Value)
             End If
             If chkSettingsDespeckle.Checked Then _gdPictureImaging.FxBitonalDespeckleAdvanced(m_thresholdedimage, CType(0, GdPicture14.DespeckleType), DocTypeProps.enhanceProps.DespeckleStrength)
-            If chkSettingsThicken.Checked Then _gdPictureImaging.FxBitonalErode8(m_thresholdedimage)
+            If chkSettingsThicken.Checked Then _gdPictureImaging.FxBitonalDilate8(m_thresholdedimage)
 
             Dim _tiffcompression As GdPicture14.TiffCompression = GdPicture14.TiffCompression.TiffCompressionCCITT4
             ' The size shown on the progress circle comes from this saved CCITT4 file, so it must
