@@ -107,6 +107,27 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>Saving an internal profile in the editor keeps each field's stored default, here the filepath field's %filepath.</summary>
+    <Fact>
+    Public Sub SavingAnInternalProfileInTheEditorKeepsTheFieldsDefaults()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), stored As DataSet = Nothing
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          f.chkUseInternalProfiles.Checked = True
+                          DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexSettings, Sub(d) CType(d, frmIndexSettings).cmdSave.PerformClick())
+                          f.btnEditIndexProfile.PerformClick()
+                      End Using
+                  End Sub)
+            stored = getDataSet("SELECT DefaultValue FROM dbindex WHERE IndexName='" & profile & "' AND FieldName='filepath'", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb", "access")
+            Assert.Equal("%filepath", stored.Tables(0).Rows(0)("DefaultValue").ToString)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ALoadedDocumentIsIndexedWithTheProfilesFields()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile()
