@@ -84,10 +84,9 @@ Public Class frmIndexField
             Dim DSCollections As New DataSet
             If IndexProps.IndexUsingInternalProfiles Then 'index from local settings
                 If IndexProps.IndexDBType.ToLower = "sql" Then
-                    ' The internal SQL store is matched by field name alone, not by index name.
-                    sqlstring = "Select * from dbindex where FieldName=@p0"
+                    sqlstring = "Select * from dbindex where IndexName=@p0 and FieldName=@p1"
                     Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
-                    AddParameters(da2.SelectCommand, {tempFieldName})
+                    AddParameters(da2.SelectCommand, {tempIndexName, tempFieldName})
                     da2.Fill(DSCollections)
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                     sqlstring = "Select * from dbindex where IndexName=? and FieldName=?"
@@ -97,15 +96,15 @@ Public Class frmIndexField
                 End If
             ElseIf IndexProps.IndexDBType.ToLower.StartsWith("sql") Then
                 ConnString = "Server=" & IndexProps.indexSQLServer & ";Database=" & IndexProps.indexSQLDBName & ";User ID=" & IndexProps.indexSQLLoginName & ";Password=" & IndexProps.indexSQLPassword & ";"
-                sqlstring = "Select * from IndexProfiles where FieldName=@p0"
+                sqlstring = "Select * from IndexProfiles where IndexName=@p0 and FieldName=@p1"
                 Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
-                AddParameters(da2.SelectCommand, {tempFieldName})
+                AddParameters(da2.SelectCommand, {tempIndexName, tempFieldName})
                 da2.Fill(DSCollections)
             ElseIf IndexProps.IndexDBType.ToLower = "dratetro" Then
                 ConnString = "Data Source=" & IndexProps.indexSQLServer & "; Initial Catalog=DRATETROServiceOrders; User id=" & IndexProps.indexSQLLoginName & "; Password=" & IndexProps.indexSQLPassword & ";"
-                sqlstring = "Select * from IndexProfiles where FieldName=@p0"
+                sqlstring = "Select * from IndexProfiles where IndexName=@p0 and FieldName=@p1"
                 Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
-                AddParameters(da2.SelectCommand, {tempFieldName})
+                AddParameters(da2.SelectCommand, {tempIndexName, tempFieldName})
                 da2.Fill(DSCollections)
             ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                 sqlstring = "Select * from dbindex where IndexName=? and FieldName=?"
@@ -220,9 +219,9 @@ Public Class frmIndexField
             Dim dsf As New DataSet
             If IndexProps.IndexUsingInternalProfiles Then 'index from local settings
                 If IndexProps.IndexDBType.ToLower = "sql" Then
-                    sqlstring = "Select * from dbindex where FieldName=@p0"
+                    sqlstring = "Select * from dbindex where IndexName=@p0 and FieldName=@p1"
                     Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
-                    AddParameters(da2.SelectCommand, {Trim(txtFieldName.Text)})
+                    AddParameters(da2.SelectCommand, {tempIndexName, Trim(txtFieldName.Text)})
                     da2.Fill(dsf)
                 ElseIf IndexProps.IndexDBType.ToLower = "access" Then
                     sqlstring = "Select * from dbindex where IndexName =? and FieldName=?"
@@ -231,9 +230,9 @@ Public Class frmIndexField
                     da.Fill(dsf)
                 End If
             ElseIf tempFieldMode <> "NEW" AndAlso (IndexProps.IndexDBType.ToLower.StartsWith("sql") Or IndexProps.IndexDBType.ToLower = "dratetro") Then
-                sqlstring = "Select * from IndexProfiles where FieldName=@p0"
+                sqlstring = "Select * from IndexProfiles where IndexName=@p0 and FieldName=@p1"
                 Dim da2 As New SqlClient.SqlDataAdapter(sqlstring, ConnString)
-                AddParameters(da2.SelectCommand, {Trim(txtFieldName.Text)})
+                AddParameters(da2.SelectCommand, {tempIndexName, Trim(txtFieldName.Text)})
                 da2.Fill(dsf)
             Else
                 sqlstring = "Select * from dbindex where IndexName =? and FieldName=?"
