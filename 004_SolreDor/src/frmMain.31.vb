@@ -277,7 +277,7 @@ Partial Public Class frmMain
                             If strResults.ToLower = "barcodes" And FindPage = i.ToString Then
                                 RedactBarcodeRegion(barcolPosition, i, 5)
                                 'this deletes the text below the barcodes
-                                RedactBarcodeText(lstSearchResults.Items(j - 1).Text, end_Page)
+                                RedactBarcodeText(lstSearchResults.Items(j - 1).Text, i, i)
                                 matchingResults = matchingResults + 1
                             End If
                         Next
@@ -384,10 +384,10 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Adds a redaction region over each occurrence of strText on pages 1 through pagecount. Search
-    ''' failures are swallowed.
+    ''' Adds a redaction region over each occurrence of strText on pages startPage through
+    ''' pagecount. Search failures are swallowed.
     ''' </summary>
-    Private Sub RedactBarcodeText(ByVal strText As String, pagecount As Integer)
+    Private Sub RedactBarcodeText(ByVal strText As String, ByVal startPage As Integer, pagecount As Integer)
         Try
 
             Dim start As Integer
@@ -397,7 +397,7 @@ Partial Public Class frmMain
 
             start = 0
 
-            For iPage = 1 To pagecount
+            For iPage = startPage To pagecount
                 start = 1
                 GdViewer1.DisplayPage(iPage)
                 While GdViewer1.SearchText(iPage, strText, start, chkCaseSensitive.Checked, chkWholeWord.Checked, strOrigx1, strOriginY1, strOriginX2, strOriginY2)
