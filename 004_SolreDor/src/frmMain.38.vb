@@ -267,6 +267,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
