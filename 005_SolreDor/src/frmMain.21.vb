@@ -499,6 +499,7 @@ Partial Public Class frmMain
             Dim strCloudName2 As String = lvCloudStorage.Items(lvCloudStorage.SelectedIndices(0)).Text
             Dim dlgCloudSTorage As New frmCloudStorage(CCID, strCloudName, strCloudType, strExtra, strTitle, strADsPath, strUsername, strPassword)
             dlgCloudSTorage.ShowDialog()
+            ModDB.dbFillLVwithCloudStorage(lvCloudStorage, indexConnString)
             btnCloudEdit.Enabled = False
             btnCloudDelete.Enabled = False
 
