@@ -322,8 +322,8 @@ Public Class ComposerJobTests
     End Sub
 
     ''' <summary>
-    ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode);
-    ''' saving the splits is refused in restricted mode.
+    ''' Code 128 separator pages split the opened document (a split starts on each page with a barcode), also
+    ''' when a first run looked for Code 39 only; saving the splits is refused in restricted mode.
     ''' </summary>
     <Fact>
     Public Sub BarcodeSeparatorsSplitTheDocument()
@@ -331,6 +331,10 @@ Public Class ComposerJobTests
         WithMainWindow(Sub(f)
                            OpenFile(f, pdf)
                            f.chkMineForBarcodes.Checked = True
+                           f.BC39.Checked = True
+                           f.BC128.Checked = False
+                           CType(Field(f, "btnProcessSplits"), DevComponents.DotNetBar.ButtonItem).PerformClick()
+                           f.BC39.Checked = False
                            f.BC128.Checked = True
                            CType(Field(f, "btnProcessSplits"), DevComponents.DotNetBar.ButtonItem).PerformClick()
                            Dim splits = CType(Field(f, "TreeGXSplit"), DevComponents.Tree.TreeGX).Nodes(0).Nodes.Cast(Of DevComponents.Tree.Node).ToList
