@@ -325,9 +325,9 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' This and btnExit_Click both handle btnClose.Click. End stops the process at once, so form
-    ''' closing events do not run, and a handler that has not run yet never runs; btnExit_Click's
-    ''' disposal is therefore run from here first.
+    ''' This and btnExit_Click both handle btnClose.Click. btnExit_Click is run from here first,
+    ''' so its disposal runs and its Application.Exit raises the form closing events; End then
+    ''' stops the process.
     ''' </summary>
     Private Sub btnExit2_Click(sender As System.Object, e As System.EventArgs) Handles btnClose.Click
         Try
@@ -336,6 +336,7 @@ Partial Public Class frmMain
             btnExit_Click(sender, e)
             End
         Catch ex As Exception
+            btnExit_Click(sender, e)
             End
         End Try
 
@@ -755,7 +756,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub radioPDFColor_CheckedChanged(sender As Object, e As EventArgs) Handles radioPDFColor.CheckedChanged
-        If radioPDFColor.Enabled Then
+        If radioPDFColor.Checked Then
             IRSession.PDFColor = True
             IRSession.PDFGreyscale = False
             chkPerformDynamicBinarization.Enabled = True
