@@ -51,14 +51,14 @@ Partial Public Class frmMain
         Try
             SaveSettings(DefaultiniFile)
             ' The ini file is saved first, and barcode settings only when barcode mining is on.
-            ' The toast is shown before the privacy settings are saved, so a failure there still
-            ' follows a "Settings Saved" toast.
+            ' The toast is shown only after the privacy settings are saved, so a failure there
+            ' shows no "Settings Saved" toast.
             If MiningProps.BarcodeMining Then
                 SaveBarcodeSettings(MiningProps.DocumentType)
             End If
+            dbSavePrivacySettings(gboxIDentitySettings)
             ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Blue, _
                                    eToastPosition.BottomCenter)
-            dbSavePrivacySettings(gboxIDentitySettings)
         Catch ex As Exception
 
 
@@ -477,14 +477,14 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub txtPort_TextChanged(sender As Object, e As EventArgs) Handles txtPort.TextChanged
-        ' Runs on every keystroke, so clearing the box shows the message once and keeps the
+        ' Runs on every keystroke. Clearing the box shows no message and keeps the
         ' previous port. IsNumeric accepts decimals, and the Integer conversion rounds half to
         ' even, so "587.5" is stored as 588.
         If IsNumeric(txtPort.Text) Then
             Dim intPort As Integer
             intPort = txtPort.Text
             IRSession.mailPort = intPort
-        Else
+        ElseIf txtPort.Text.Trim <> "" Then
             MsgBox("Please enter a numeric port address.")
         End If
     End Sub
@@ -621,6 +621,7 @@ Partial Public Class frmMain
         Do
 
 
+            Dim parentID As Integer = RootID
             title = oGdPicturePDF.GetBookmarkTitle(bookmarkID)
             actionID = oGdPicturePDF.GetBookmarkActionID(bookmarkID)
             strMessage = title & "," & actionID.ToString
@@ -656,9 +657,10 @@ Partial Public Class frmMain
 
                     actionID = GDcurrentPDF.NewActionGoTo(PdfDestinationType.Specific, destPage, top, left, right, _
                                                           bottom, zoom)
-                    ' Every new bookmark, including children reached by recursion, goes under the
-                    ' same RootID, so the source hierarchy is flattened in GDcurrentPDF.
+                    ' Each new bookmark goes under RootID, and its children reached by recursion
+                    ' go under it, so the source hierarchy is kept in GDcurrentPDF.
                     Dim newBookmarkId = GDcurrentPDF.NewBookmark(RootID, title)
+                    parentID = newBookmarkId
 
                     GDcurrentPDF.SetBookmarkAction(newBookmarkId, actionID)
                     strMessage = "  NewPageBookmarkID:" & newBookmarkId.ToString
@@ -685,7 +687,7 @@ Partial Public Class frmMain
                     strError = strError & "  This error occurs in GetBookMarkFirstChildID(): status = " & _
                                status.ToString() & vbCrLf
                 Else
-                    ParseBookmarkstoGDBmrk(oGdPicturePDF, childBookmarkID, RootID)
+                    ParseBookmarkstoGDBmrk(oGdPicturePDF, childBookmarkID, parentID)
                 End If
             End If
 
