@@ -104,13 +104,13 @@ Partial Public Class frmMain
                         intRegionIDs(5) = mvarSelectedRegion
                     End If
 
-                    ' Only left and top are shifted by the anchor position; right and bottom are
-                    ' written as computed above.
+                    ' Only left and top are shifted by the anchor position; width and height do
+                    ' not move with the anchor.
                     If MiningProps.HasAnchorString Then
                         ' Adjust coordinates from Anchor point so we can store that relative position
                         ScaledTop = ScaledTop - MiningProps.AnchorTop
                         ScaledLeft = ScaledLeft - MiningProps.AnchorLeft
-                        'Form an OCR Location with Left, top, right, bottom ordinates
+                        'Form an OCR Location with Left, top, width, height ordinates
 
                         If intCurrentPage = 1 Then
                             OCRLocation = "AOCR-" & ModuleStartUp.MiningProps.AnchorString & ":" & CInt(Math.Round(CDbl(ScaledLeft), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledTop), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledRight), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledBottom), 0)).ToString
@@ -118,7 +118,7 @@ Partial Public Class frmMain
                             OCRLocation = "AOCR-" & ModuleStartUp.MiningProps.AnchorString & ":" & CInt(Math.Round(CDbl(ScaledLeft), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledTop), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledRight), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledBottom), 0)).ToString & ":" & intCurrentPage.ToString
                         End If
                     Else
-                        ' The format is OCR:left:top:right:bottom, with the page number appended
+                        ' The format is OCR:left:top:width:height, with the page number appended
                         ' only for pages other than 1.
                         If intCurrentPage = 1 Then
                             OCRLocation = "OCR:" & CInt(Math.Round(CDbl(ScaledLeft), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledTop), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledRight), 0)).ToString & ":" & CInt(Math.Round(CDbl(ScaledBottom), 0)).ToString
@@ -540,7 +540,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
 
     End Sub
