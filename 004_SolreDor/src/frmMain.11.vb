@@ -342,7 +342,7 @@ Partial Public Class frmMain
                                     If FieldValue <> "" Then
                                         boxDropDown.Items.Add(FieldValue)
                                         If FieldValue = DefaultValue Then
-                                            boxDropDown.SelectedIndex = cRec
+                                            boxDropDown.SelectedIndex = boxDropDown.Items.Count - 1
                                         End If
                                     End If
                                 Next
@@ -398,7 +398,7 @@ Partial Public Class frmMain
                         thisDate.Enabled = AllowModify
                         thisDate.CustomFormat = "MM/dd/yyyy"
                         thisDate.Format = DateTimePickerFormat.Custom
-                        thisDate.Value = Now
+                        If DefaultValue = "" Then thisDate.Value = Now
 
                         Me.PanelIndexFile.Controls.Add(thisDate)
 
@@ -691,6 +691,7 @@ Partial Public Class frmMain
                             ISText = IRServices.OCRNicomClipboard(sTiffImage, OCROutput, strScript)
                             ISText = PrepareOCRString(ISText)
                         Else
+                            _gdPictureImaging.SaveAsTIFF(imageNum, sTiffImage, TiffCompression.TiffCompressionCCITT4)
                             ISText = ""
                             OCROutput = 0
                         End If
@@ -703,7 +704,7 @@ Partial Public Class frmMain
                         ' score, so a tie keeps the first engine's text.
                         If OCRScore > OCROutput Then
                             OCROutput = OCRScore
-                            ISText = matchtext
+                            ISText = PrepareOCRString(matchtext)
                         End If
                         OCRString = PrepareOCRString(OCRString)
                         GdViewerIndexing.ClearRect()
