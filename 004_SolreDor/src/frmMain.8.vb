@@ -82,14 +82,13 @@ Partial Public Class frmMain
                 SaveINISetting(DefaultiniFile, "Profile", "SelectedProfile", DefaultiniFile)
             End If
 
-            ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Blue, _
-                       eToastPosition.BottomCenter)
-
             dbSavePrivacySettings(gboxIDentitySettings)
             ' CInt(True) is -1 in Visual Basic, so a checked box is stored as -1 and an unchecked
             ' one as 0.
             dbSaveGlobalAuditSettings(CInt(chkAuditInfractions.Checked), CInt(chkAuditDetails.Checked), _
                                       cmbPrivacyControlMethod.SelectedIndex)
+            ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Blue, _
+                       eToastPosition.BottomCenter)
 
         Catch ex As Exception
             MsgBox(ex.Message)
