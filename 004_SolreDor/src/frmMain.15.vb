@@ -551,14 +551,13 @@ Partial Public Class frmMain
 
             SaveBarcodeSettings(MiningProps.DocumentType)
 
+            'Save Identity Settings
+            dbSavePrivacySettings(gboxIDentitySettings)
+
             ToastNotification.Show(Me, "Settings Saved: ",
                                    My.Resources._513_light_bulb, 3000,
                                    eToastGlowColor.Green,
                                    eToastPosition.MiddleCenter)
-
-
-            'Save Identity Settings
-            dbSavePrivacySettings(gboxIDentitySettings)
 
         Catch ex As Exception
             popupWarning(ex.Message)
