@@ -179,15 +179,16 @@ Partial Public Class frmMain
     End Sub
     Private Sub btnSaveSettings_Click(sender As System.Object, e As System.EventArgs)
         ' The main profile is saved first. Barcode settings are saved only while barcode mining is
-        ' on. Any exception skips the toast and the privacy save, and shows its message instead.
+        ' on. The toast follows the privacy save, so any exception skips the toast and shows its
+        ' message instead.
         Try
             SaveSettings(DefaultiniFile)
             If MiningProps.BarcodeMining Then
                 SaveBarcodeSettings(MiningProps.DocumentType)
             End If
 
-            Call ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Orange, eToastPosition.MiddleCenter)
             dbSavePrivacySettings(gboxIDentitySettings)
+            Call ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Orange, eToastPosition.MiddleCenter)
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
@@ -213,9 +214,9 @@ Partial Public Class frmMain
 
             End If
 
-            Call ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Orange, eToastPosition.MiddleCenter)
             dbSavePrivacySettings(gboxIDentitySettings)
             dbSaveGlobalAuditSettings(chkAuditInfractions.Checked, chkAuditDetails.Checked, cmbPrivacyControlMethod.SelectedIndex)
+            Call ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Orange, eToastPosition.MiddleCenter)
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
@@ -532,12 +533,12 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub txtPort_TextChanged(sender As Object, e As EventArgs) Handles txtPort.TextChanged
-        ' Only numeric text updates mailPort, so the last valid port is kept. IsNumeric("") is
-        ' False, so clearing the box also shows the message.
+        ' Only numeric text updates mailPort, so the last valid port is kept. Clearing the box
+        ' shows no message.
         If IsNumeric(txtPort.Text) Then
             Dim portNumber As Integer = txtPort.Text
             IRSession.mailPort = portNumber
-        Else
+        ElseIf txtPort.Text.Trim <> "" Then
             MsgBox("Please enter a numeric port address.")
         End If
     End Sub
