@@ -549,14 +549,14 @@ Partial Public Class frmMain
                     DBUpdateProfileSettings(MiningProps.DocumentType, btnBrowseForSample.Tag, MiningProps)
                 End If
                 ' Barcode settings, profile reload and the tree refresh run after both the create
-                ' and the update paths; privacy settings are saved last.
+                ' and the update paths; privacy settings are saved before the toast.
                 SaveBarcodeSettings(MiningProps.DocumentType)
                 LoadProfileSettings()
                 reloadCurrentDBDocTypes()
+                dbSavePrivacySettings(gboxIDentitySettings)
                 ToastNotification.Show(Me,
                       "Settings Saved: ",
                       My.Resources._513_light_bulb, 3000, eToastGlowColor.Blue, eToastPosition.TopCenter)
-                dbSavePrivacySettings(gboxIDentitySettings)
             End If
         Catch ex As Exception
             popupWarning(ex.Message)
