@@ -36,6 +36,7 @@ Partial Public Class frmMain
         m_msgFunctionName = "ParseBookmarkstoGDMRK:" & bookmarkID.ToString & "," & RootID.ToString
 
         Do 'Loop forever in the bookmarks
+            Dim parentID As Integer = RootID
             sBookmarkTitle = oGdPicturePDF.GetBookmarkTitle(bookmarkID)
 
             actionID = oGdPicturePDF.GetBookmarkActionID(bookmarkID)
@@ -70,9 +71,10 @@ Partial Public Class frmMain
                     thumbPages.SetItemTag(SourcePage, myTag)
                     'OK lets fix this bookmark up in the output pane
                     actionID = GDcurrentPDF.NewActionGoTo(PdfDestinationType.PdfDestinationXYZ, DestinationPage, 0, 0, 0, 0, zoom)
-                    ' Every bookmark, children included, is created under RootID, so the output
-                    ' outline is one flat level under that root.
+                    ' Each bookmark is created under RootID and its children under it, so the
+                    ' output outline keeps the source levels.
                     Dim bookmarkID2 As Integer = GDcurrentPDF.NewBookmark(RootID, sBookmarkTitle)
+                    parentID = bookmarkID2
                     GDcurrentPDF.SetBookmarkAction(bookmarkID2, actionID)
                     m_msgFunctionName = "  NewPageBookmarkID:" & bookmarkID2.ToString
                 End If
@@ -96,7 +98,7 @@ Partial Public Class frmMain
 
                     ' Children are handled before the next sibling, so the output order is a
                     ' depth-first reading of the source outline.
-                    ParseBookmarkstoGDBmrk(oGdPicturePDF, newBookMarkID, RootID)
+                    ParseBookmarkstoGDBmrk(oGdPicturePDF, newBookMarkID, parentID)
                 End If
             End If
 
