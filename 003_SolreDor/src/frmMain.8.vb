@@ -645,6 +645,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
         Exit Sub
 
