@@ -136,7 +136,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub radioPDFColor_CheckedChanged(sender As Object, e As EventArgs) Handles radioPDFColor.CheckedChanged
-        If radioPDFColor.Enabled Then
+        If radioPDFColor.Checked Then
             DocTypeProps.PDFColor = True
             DocTypeProps.PDFGreyscale = False
             chkPerformDynamicBinarization.Enabled = True
@@ -188,13 +188,12 @@ Partial Public Class frmMain
 
             End If
 
+            dbSavePrivacySettings(gboxIDentitySettings)
+
             ToastNotification.Show(Me, "Settings Saved: ",
                                         My.Resources._513_light_bulb, 3000,
                                         eToastGlowColor.Orange,
                                         eToastPosition.MiddleCenter)
-
-
-            dbSavePrivacySettings(gboxIDentitySettings)
 
         Catch ex As Exception
 
@@ -234,14 +233,14 @@ Partial Public Class frmMain
             End If
 
 
+            dbSavePrivacySettings(gboxIDentitySettings)
+
+            dbSaveGlobalAuditSettings(chkAuditInfractions.Checked, chkAuditDetails.Checked, cmbPrivacyControlMethod.SelectedIndex)
+
             ToastNotification.Show(Me, "Settings Saved: ",
                                             My.Resources._513_light_bulb, 3000,
                                             eToastGlowColor.Orange,
                                             eToastPosition.MiddleCenter)
-
-            dbSavePrivacySettings(gboxIDentitySettings)
-
-            dbSaveGlobalAuditSettings(chkAuditInfractions.Checked, chkAuditDetails.Checked, cmbPrivacyControlMethod.SelectedIndex)
 
 
 
@@ -647,12 +646,11 @@ Partial Public Class frmMain
     Private Sub txtPort_TextChanged(sender As Object, e As EventArgs) Handles txtPort.TextChanged
         'MAKE SURE THE CURENT CHARACTERS ENTELERED ARE NUMERIC
         If IsNumeric(txtPort.Text) Then
-            ' An empty box is not numeric, so clearing the field shows the message too, and
-            ' mailPort keeps the last numeric value. CInt rounds halves to even, so "587.5" gives
-            ' 588.
+            ' Clearing the field shows no message, and mailPort keeps the last numeric value.
+            ' CInt rounds halves to even, so "587.5" gives 588.
             Dim testport As Integer = CInt(txtPort.Text)
             IRSession.mailPort = testport
-        Else
+        ElseIf txtPort.Text.Trim <> "" Then
             MsgBox("Please enter a numeric port address.")
 
         End If
