@@ -47,6 +47,7 @@ Partial Public Class frmMain
         Dim DebugLine As String = ("ParseBookmarkstoGDBMRK" & ":" & bookmarkID.ToString & "," & RootID.ToString)
 
         Do
+            Dim parentID As Integer = RootID
             bookmarkTitle = oGdPicturePDF.GetBookmarkTitle(bookmarkID)
             actionID = oGdPicturePDF.GetBookmarkActionID(bookmarkID)
             DebugLine = bookmarkTitle & "," & actionID.ToString
@@ -82,10 +83,10 @@ Partial Public Class frmMain
                     ' FitV is used for every copied bookmark, whatever destination type pdt held
                     ' in the source.
                     newActionID = GDcurrentPDF.NewActionGoTo(PdfDestinationType.FitV, newPage, px, pz, ph, pw, pz)
-                    ' Every copied bookmark, nested ones included, is created under RootID,
-                    ' because the recursion passes the same RootID down. The source hierarchy is
-                    ' therefore flattened in the current PDF.
+                    ' Each copied bookmark is created under RootID, and the recursion puts its
+                    ' children under it, so the source hierarchy is kept in the current PDF.
                     Dim newbookmarkID As Integer = GDcurrentPDF.NewBookmark(RootID, bookmarkTitle)
+                    parentID = newbookmarkID
                     GDcurrentDoc.PDF.SetBookmarkAction(newbookmarkID, newActionID)
                     DebugLine = "  NewPageBookmarkID:" & newbookmarkID.ToString
                 End If
@@ -102,7 +103,7 @@ Partial Public Class frmMain
                 If status <> GdPicture14.GdPictureStatus.OK Then
                     message += "  This error occurs in GetBookMarkFirstChildID(): status = " + status.ToString() + vbCrLf
                 Else
-                    ParseBookmarkstoGDBmrk(oGdPicturePDF, bookmarkFirstChildID, RootID)
+                    ParseBookmarkstoGDBmrk(oGdPicturePDF, bookmarkFirstChildID, parentID)
                 End If
             End If
 
