@@ -568,7 +568,7 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-
+            popupWarning(ex.Message)
         End Try
     End Sub
 
