@@ -551,13 +551,13 @@ Partial Public Class frmMain
                     DBUpdateProfileSettings(MiningProps.DocumentType, btnBrowseForSample.Tag, MiningProps)
 
                 End If
-                ' Runs after both create and update. Privacy settings are saved last, after the
-                ' 3000 ms toast.
+                ' Runs after both create and update. Privacy settings are saved before the 3000 ms
+                ' toast.
                 SaveBarcodeSettings(MiningProps.DocumentType)
                 LoadProfileSettings()
                 reloadCurrentDBDocTypes()
-                ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Green, eToastPosition.MiddleCenter)
                 dbSavePrivacySettings(gboxIDentitySettings)
+                ToastNotification.Show(Me, "Settings Saved: ", My.Resources._513_light_bulb, 3000, eToastGlowColor.Green, eToastPosition.MiddleCenter)
             End If
 
 
