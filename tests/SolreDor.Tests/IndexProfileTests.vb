@@ -162,6 +162,40 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>A dropdown whose source has a blank value before its default still shows the default, and the fields after it.</summary>
+    <Fact>
+    Public Sub ADropdownShowsItsDefaultPastABlankSourceValue()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = "", picked As String = "", fields As String = ""
+        Dim pdf As String = "/tmp/" & profile & ".pdf", db As String = "/tmp/" & profile & ".mdb"
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder, DropDownSourceTable, DropDownTextField) VALUES ('" &
+                                 profile & "', 'Colour', 'Text', 'Beta', Yes, 'Colour', 'DropDownBox', Yes, 0, 'Colours', 'Colour')", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password=", "access", resp), resp)
+        For Each sql As String In {"CREATE TABLE Colours (Colour VARCHAR(20))", "INSERT INTO Colours (Colour) VALUES ('')", "INSERT INTO Colours (Colour) VALUES ('Beta')"}
+            Assert.True(InsertRecord(sql, "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & db & "; User Id=; Password=", "access", resp), resp)
+        Next
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          IndexProps.IndexDBType = "Access"
+                          IndexProps.IndexDBName = db
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          picked = f.PanelIndexFile.Controls.OfType(Of ComboBox).Single.Text
+                          fields = String.Join(",", f.PanelIndexFile.Controls.OfType(Of TextBox).Select(Function(t) t.Tag))
+                      End Using
+                  End Sub)
+            Assert.Equal("Beta", picked)
+            Assert.Equal("Client,DocDate", fields)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+            File.Delete(pdf) : File.Delete(db)
+        End Try
+    End Sub
+
     ''' <summary>A file-name template with capitals keeps them: Invoice_%Client names the document Invoice_Acme.pdf.</summary>
     <Fact>
     Public Sub TheIndexedFileNameKeepsTheCaseOfItsTemplate()
