@@ -180,6 +180,11 @@ Partial Public Class clsWorkerThread
     ''' </summary>
     Public Function SaveDocSPlits(ByVal inThreadDoc As BatchItems, ByVal startpage As Integer, ByVal endpage As Integer, Optional ByVal blnRejectFile As Boolean = False) As Boolean
 
+        Dim gdoutPDF As New GdPicturePDF
+        Dim docPDF As New GdPicturePDF
+        Dim imgPDF As New GdPictureImaging
+        Dim newPDF As New GdPicturePDF
+
         Try
 
 
@@ -208,9 +213,6 @@ Partial Public Class clsWorkerThread
 
 
             Dim Status As GdPictureStatus
-            Dim gdoutPDF As New GdPicturePDF
-            Dim docPDF As New GdPicturePDF
-            Dim imgPDF As New GdPictureImaging
             Dim newFile1 As String
             Dim newImgID As Integer
             Dim pagecnt As Integer
@@ -229,7 +231,6 @@ Partial Public Class clsWorkerThread
             NewFile = System.Guid.NewGuid.ToString() & ".pdf"
             FoutPath = Temp_Path() & NewFile
 
-            Dim newPDF As New GdPicturePDF
             pagecnt = endpage - startpage + 1
             Dim blnAppend As Boolean = DocTypePropsArray(_ThreadId).AppendToExisting
             Dim strAppendFile As String = ""
@@ -521,6 +522,11 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("  SavetPDF " & ex.Message)
             Return False
+        Finally
+            newPDF.Dispose()
+            docPDF.Dispose()
+            gdoutPDF.Dispose()
+            imgPDF.Dispose()
         End Try
 
     End Function
