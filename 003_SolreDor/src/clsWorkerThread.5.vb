@@ -182,19 +182,19 @@ Partial Public Class clsWorkerThread
     ''' or an exception.
     ''' </summary>
     Function SaveDocSPlits(inThreadDoc As BatchItems, startpage As Integer, endpage As Integer, Optional blnRejectFile As Boolean = False) As Boolean
+        Dim gPDF As New GdPicturePDF
+        Dim pagesPDF As New GdPicturePDF
+        Dim Imaging1 As New GdPicturePDF
+        Dim tempoutputPDFDocument As New GdPicturePDF
         Try
 
 
             Dim I As Integer
             Dim PDFTitle As String = ""
             Dim gsPDFError As gdPictureStatus
-            Dim gPDF As New GdPicturePDF
-            Dim pagesPDF As New GdPicturePDF
-            Dim Imaging1 As New GdPicturePDF
             Dim newGUID As String = Guid.NewGuid.ToString
             Dim newPdfFileName As String = newGUID & ".pdf"
             Dim outputPDFDocument As String = Temp_Path() & newPdfFileName
-            Dim tempoutputPDFDocument As New GdPicturePDF
             Dim TextResults As String = ""
             Dim pagestoSave As Integer = (endpage - startpage) + 1
 
@@ -495,6 +495,11 @@ Partial Public Class clsWorkerThread
         Catch ex As Exception
             NotifyError("  SavetPDF " & ex.Message)
             Return False
+        Finally
+            pagesPDF.Dispose()
+            Imaging1.Dispose()
+            gPDF.Dispose()
+            tempoutputPDFDocument.Dispose()
         End Try
     End Function
 
