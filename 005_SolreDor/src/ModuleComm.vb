@@ -159,11 +159,7 @@ Module ModuleComm
             If IRSession.EnableTracing = True Then
                 tracebox.Text += (strText & vbCrLf)
             End If
-            If (MiningProps.BackupFolder <> "") Then
-                LogFolder = Path.Combine(MiningProps.BackupFolder, "LogFiles\")
-            Else
-                LogFolder = Path.Combine(Path.GetTempPath, Application.ProductName & "LogFiles\")
-            End If
+            LogFolder = GetLogFolder()
 
             If RunningAsService Then
                 LogFile = "SvcLog_" & getSysDate() & ".txt"
@@ -176,10 +172,10 @@ Module ModuleComm
             End If
 
             SyncLock clsWorkerThread.ThreadLogLock
-                Dim objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
-                strText = Format(Now, "HH:mm:ss") & ": " & strText
-                objWriter.WriteLine(strText)
-                objWriter.Close()
+                Using objWriter As New System.IO.StreamWriter(LogFolder & "\" & LogFile, True)   'true = append text on next line of file.
+                    strText = Format(Now, "HH:mm:ss") & ": " & strText
+                    objWriter.WriteLine(strText)
+                End Using
             End SyncLock
 
         Catch ex As Exception
@@ -194,15 +190,22 @@ Module ModuleComm
     Private Sub AlertClicked(ByVal alertId As Long)
     End Sub
 
+    Private Function GetLogFolder() As String
+        If (MiningProps.BackupFolder <> "") Then
+            Return Path.Combine(MiningProps.BackupFolder, "LogFiles\")
+        End If
+        Return Path.Combine(Path.GetTempPath, Application.ProductName & "LogFiles\")
+    End Function
+
     Public Sub ViewLog()
         Dim LogFolder As String = ""
         Dim LogFile As String = ""
         Try
             If RunningAsService Then
-                LogFolder = MyDocs_Path() & "IRampServicesLog"
+                LogFolder = GetLogFolder()
                 LogFile = "SvcLog_" & getSysDate() & ".txt"
             Else
-                LogFolder = MyDocs_Path() & "IRamplog"
+                LogFolder = GetLogFolder()
                 LogFile = "BatchLog_" & getSysDate() & ".txt"
             End If
 
@@ -249,7 +252,7 @@ Module ModuleComm
         Dim fileObj As System.IO.FileInfo
         Dim msg As String
         Try
-            sFolder = MyDocs_Path() & "\Log"
+            sFolder = GetLogFolder()
 
             If System.IO.Directory.Exists(sFolder) Then
                 Dim FolderInfo As New System.IO.DirectoryInfo(sFolder)
@@ -427,11 +430,9 @@ Module ModuleComm
             WriteLog("MoveFile", 3)
             System.IO.File.Move(InName, OutName)
         Catch ex As Exception
-            If Not System.IO.File.Exists(OutName) Then
-                System.IO.File.Move(InName, InName + ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount += 1
-            End If
+            System.IO.File.Move(InName, InName + ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount += 1
         End Try
     End Sub
 End Module
