@@ -418,11 +418,9 @@ Module ModuleComm
                 End If
             End Using
         Catch ex As Exception
-            If Not System.IO.File.Exists(OutName) Then
-                System.IO.File.Move(InName, InName + ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount += 1
-            End If
+            System.IO.File.Move(InName, InName + ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount += 1
         End Try
     End Sub
     Public Sub MoveFile(ByVal InName As String, ByVal OutName As String)
