@@ -177,12 +177,7 @@ Module ModuleComm
                 If IRSession.EnableTracing Then
                     tracebox.Text &= strText & vbCrLf
                 End If
-                Dim LogDir As String
-                If MiningProps.BackupFolder <> "" Then
-                    LogDir = System.IO.Path.Combine(MiningProps.BackupFolder, "LogFiles\")
-                Else
-                    LogDir = System.IO.Path.Combine(System.IO.Path.GetTempPath, Application.ProductName & "LogFiles\")
-                End If
+                Dim LogDir As String = GetLogDir()
 
                 Dim LogFile As String
                 If RunningAsService Then
@@ -195,10 +190,10 @@ Module ModuleComm
                 End If
                 Dim LogPath As String = LogDir & "\" & LogFile
                 SyncLock clsWorkerThread.ThreadLogLock
-                    Dim writer As TextWriter = New StreamWriter(LogPath, True)
-                    strText = Format(Now, "HH:mm:ss") & ": " & strText
-                    writer.WriteLine(strText)
-                    writer.Close()
+                    Using writer As TextWriter = New StreamWriter(LogPath, True)
+                        strText = Format(Now, "HH:mm:ss") & ": " & strText
+                        writer.WriteLine(strText)
+                    End Using
                 End SyncLock
             End If
         Catch ex As Exception
@@ -217,16 +212,23 @@ Module ModuleComm
 
     End Sub
 
+    Private Function GetLogDir() As String
+        If MiningProps.BackupFolder <> "" Then
+            Return System.IO.Path.Combine(MiningProps.BackupFolder, "LogFiles\")
+        End If
+        Return System.IO.Path.Combine(System.IO.Path.GetTempPath, Application.ProductName & "LogFiles\")
+    End Function
+
     Public Sub ViewLog()
 
         Dim LogDir As String = ""
         Dim LogFile As String = ""
         Try
             If RunningAsService Then
-                LogDir = MyDocs_Path() & "IRampServicesLog"
+                LogDir = GetLogDir()
                 LogFile = "SvcLog_" & getSysDate() & ".txt"
             Else
-                LogDir = MyDocs_Path() & "IRamplog"
+                LogDir = GetLogDir()
                 LogFile = "BatchLog_" & getSysDate() & ".txt"
             End If
 
@@ -272,7 +274,7 @@ Module ModuleComm
 
         Dim logFolder As String, bytes As Long
         Try
-            logFolder = ModuleComm.MyDocs_Path & "\Log"
+            logFolder = GetLogDir()
             If Directory.Exists(logFolder) Then
                 Dim dirInfo As New System.IO.DirectoryInfo(logFolder)
                 Dim fileInfo As System.IO.FileInfo() = dirInfo.GetFiles()
@@ -451,11 +453,9 @@ Module ModuleComm
                 WriteLog("AppendFile: Merge failed with status " & status.ToString())
             End If
         Catch ex As Exception
-            If Not File.Exists(OutName) Then
-                File.Move(InName, InName & ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount = mvarExceptionCount + 1
-            End If
+            File.Move(InName, InName & ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount = mvarExceptionCount + 1
         End Try
 
     End Sub
@@ -465,11 +465,9 @@ Module ModuleComm
             WriteLog("MoveFile", 3)
             File.Move(InName, OutName)
         Catch ex As Exception
-            If Not File.Exists(OutName) Then
-                File.Move(InName, InName & ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount = mvarExceptionCount + 1
-            End If
+            File.Move(InName, InName & ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount = mvarExceptionCount + 1
         End Try
     End Sub
 
