@@ -165,10 +165,10 @@ Module ModuleComm
                 Directory.CreateDirectory(logfolder)
             End If
             SyncLock clsWorkerThread.ThreadLogLock
-                Dim sw As StreamWriter = New StreamWriter(logfolder & "\" & logfile, True)
-                strText = Format(Now, "HHmmss") & ": " & strText
-                sw.WriteLine(strText)
-                sw.Close()
+                Using sw As StreamWriter = New StreamWriter(logfolder & "\" & logfile, True)
+                    strText = Format(Now, "HHmmss") & ": " & strText
+                    sw.WriteLine(strText)
+                End Using
             End SyncLock
         Catch ex As Exception
             If reportedProblem = False Then
@@ -240,7 +240,7 @@ Module ModuleComm
         Dim logfolder As String
         Try
             Dim size As Long
-            logfolder = MyDocs_Path() & "\Log"
+            logfolder = MyDocs_Path() & If(RunningAsService, "IRampServiceslog", "IRamplog")
             If Directory.Exists(logfolder) Then
                 Dim myFileInfo As DirectoryInfo = New DirectoryInfo(logfolder)
                 For Each File In myFileInfo.GetFiles
@@ -451,12 +451,9 @@ Module ModuleComm
 
             '' permanently upset the PDF if error occurs over and over again. This will stop the pileup of multiple PDF's
 
-            If System.IO.File.Exists(OutName) = False Then
-                System.IO.File.Move(InName, InName & ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount += 1
-
-            End If ' no need to do anything if the destinatiuon file exists already
+            System.IO.File.Move(InName, InName & ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount += 1
 
         End Try
 
@@ -470,12 +467,9 @@ Module ModuleComm
 
             '' permanently upset the PDF if error occurs over and over again. This will stop the pileup of multiple PDF's
 
-            If System.IO.File.Exists(OutName) = False Then
-                System.IO.File.Move(InName, InName & ".rejected")
-                WriteLog("MoveFile: Error moving the file " & OutName)
-                mvarExceptionCount += 1
-
-            End If ' no need to do anything if the destinatiuon file exists already
+            System.IO.File.Move(InName, InName & ".rejected")
+            WriteLog("MoveFile: Error moving the file " & OutName & ": " & ex.Message)
+            mvarExceptionCount += 1
 
         End Try
 
