@@ -35,13 +35,11 @@ Namespace AICloud
                 ' not contain quotes or backslashes.
                 request.AddParameter("application/json", "{" & vbLf & "	""username"": """ & filestackUser & """," & vbLf & "	""password"": """ & filestackPass & """" & vbLf & "}", ParameterType.RequestBody)
 
-                ' Quoted "[]" must be replaced before bare [], or a value like "[]" would turn
-                ' into four quotes and break the JSON. For example, {"tags":[],"name":"[]"}
-                ' becomes {"tags":[],"name":""} and then {"tags":"","name":""}. Empty arrays
-                ' therefore come back as empty strings, not arrays.
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(Client.Execute(request).Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                ' A string value "[]" and a bare [] outside strings both become "". Brackets
+                ' inside other text are left alone. For example, {"tags":[],"name":"[]"}
+                ' becomes {"tags":"","name":""}. Empty arrays therefore come back as empty
+                ' strings, not arrays.
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(Client.Execute(request).Content))
 
                 Dim accessToken As String = ""
 
@@ -60,6 +58,11 @@ Namespace AICloud
             Return ""
         End Function
 
+        Private Shared Function BlankEmptyArrays(ByVal content As String) As String
+            Return Text.RegularExpressions.Regex.Replace(content, "(""(?:[^""\\]|\\.)*"")|\[\]",
+                                 Function(m) If(m.Groups(1).Success AndAlso m.Value <> """[]""", m.Value, """"""))
+        End Function
+
 
         Public Shared Function SaveFileOnServer(ByVal fileName As String) As Boolean
             Try
@@ -70,9 +73,8 @@ Namespace AICloud
                 request.AddFile("file", fileName)
                 request.AlwaysMultipartFormData = True
                 Dim response As IRestResponse = Client.Execute(request)
-                ' True only means Execute returned. The response status is never checked, so a
-                ' rejected upload still returns True.
-                Return True
+                ' True only when the server accepted the upload with a success status.
+                Return response.IsSuccessful
             Catch ex As Exception
 
             End Try
@@ -103,9 +105,7 @@ Namespace AICloud
                 ' not contain quotes or backslashes.
                 request.AddParameter("application/json", "{" & vbLf & "	""username"": """ & glyntUser & """," & vbLf & "	""password"": """ & glyntPass & """" & vbLf & "}", ParameterType.RequestBody)
 
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(Client.Execute(request).Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(Client.Execute(request).Content))
 
                 Dim accessToken As String = ""
 
@@ -147,9 +147,7 @@ Namespace AICloud
                 Dim strDataPool As String = ""
 
 
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(jsonResponse.Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(jsonResponse.Content))
 
                 If Not serviceRes Is Nothing Then
                     If Not serviceRes("results") Is Nothing Then
@@ -157,7 +155,7 @@ Namespace AICloud
                         ' {"results":[{"id":"p1"},{"id":"p2"}]} gives "p1". An empty results list
                         ' was already turned into "", so it deserializes to Nothing, the index
                         ' throws, and the catch returns "".
-                        strDataPool = JsonConvert.DeserializeObject(serviceRes("results").ToString.Replace("""[]""", """""").Replace("[]", """"""))(0)("id")
+                        strDataPool = JsonConvert.DeserializeObject(BlankEmptyArrays(serviceRes("results").ToString))(0)("id")
                     End If
                 End If
 
@@ -194,9 +192,7 @@ Namespace AICloud
                 Dim random As String = "DK " & DateTime.Now.Ticks.ToString
                 request.AddParameter("application/json", "{" & vbLf & "	""label"": """ & random & """," & vbLf & "	""content_type"": """ & ContentType & """," & vbLf & "	""tags"":[""dk""]," & vbLf & "	""content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
 
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(Client.Execute(request).Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(Client.Execute(request).Content))
 
                 If Not serviceRes Is Nothing Then
                     objGlyntDoc.Id = serviceRes("id")
@@ -421,9 +417,7 @@ Namespace AICloud
                 request.AddHeader("User-Agent", "PostmanRuntime/7.13.0")
                 request.AddHeader("Authorization", "Bearer " & token)
 
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(Client.Execute(request).Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(Client.Execute(request).Content))
 
                 Dim docURL As String = ""
 
@@ -470,9 +464,7 @@ Namespace AICloud
 
                 ' The parsed result is not returned, but parsing still acts as a check. A body
                 ' that is not valid JSON throws and the method returns "" instead of the raw text.
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(jsonResponse.Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(jsonResponse.Content))
 
                 If Not serviceRes Is Nothing Then
                     strDataPool = serviceRes("response")
@@ -510,9 +502,7 @@ Namespace AICloud
 
                 ' Parsing is only a check here. Invalid JSON throws, so the raw content is
                 ' returned only when it parses.
-                Dim serviceRes As Object = JsonConvert.DeserializeObject(jsonResponse.Content _
-                            .Replace("""[]""", """""") _
-                            .Replace("[]", """"""))
+                Dim serviceRes As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(jsonResponse.Content))
 
                 Return jsonResponse.Content
             Catch ex As Exception
