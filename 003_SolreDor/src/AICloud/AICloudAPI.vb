@@ -42,7 +42,7 @@ Namespace AICloud
                 ' contain double quotes or backslashes.
                 request.AddParameter("application/json", "{" & vbLf & vbTab & """username"": """ & fs_username & """," & vbLf & vbTab & """password"": """ & fs_password & """" & vbLf & "}", ParameterType.RequestBody)
                 Dim response As IRestResponse = client.Execute(request)
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 Dim access_token As String = ""
                 If Not IsNothing(result) Then
                     access_token = result("access_token")
@@ -53,8 +53,7 @@ Namespace AICloud
             End Try
         End Function
         ''' <summary>
-        ''' True only means Execute returned. The response status is never read, so a server-side
-        ''' rejection still gives True.
+        ''' True only when the server accepted the upload with a success status.
         ''' </summary>
         Public Shared Function SaveFileOnServer(fileName As String) As Boolean
             Try
@@ -67,10 +66,15 @@ Namespace AICloud
                 ' Forces a multipart/form-data body even though only one file part is added.
                 request.AlwaysMultipartFormData = True
                 Dim response As IRestResponse = client.Execute(request)
-                Return True
+                Return response.IsSuccessful
             Catch ex As Exception
                 Return False
             End Try
+        End Function
+
+        Private Shared Function BlankEmptyArrays(ByVal content As String) As String
+            Return Text.RegularExpressions.Regex.Replace(content, "(""(?:[^""\\]|\\.)*"")|\[\]",
+                                 Function(m) If(m.Groups(1).Success AndAlso m.Value <> """[]""", m.Value, """"""))
         End Function
         <Obsolete>
         Public Shared Function GetAccessToken() As String
@@ -91,7 +95,7 @@ Namespace AICloud
                 Dim response As IRestResponse = client.Execute(request)
                 ' Turns empty arrays into empty strings before parsing. For example, {"tags":[]}
                 ' becomes {"tags":""}. Non-empty arrays are left alone.
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 Dim access_token As String = ""
                 If Not IsNothing(result) Then
                     ' If the key is absent, the indexer yields Nothing and the ToString below
@@ -121,13 +125,13 @@ Namespace AICloud
                 request.AddHeader("Authorization", "Bearer " + token)
                 Dim response As IRestResponse = client.Execute(request)
                 Dim results As String = ""
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 If Not IsNothing(result) Then
                     ' Only the first data pool's id is used. An empty list was already turned into
                     ' "" by the Replace calls, so it does not parse into a list, datapools(0)
                     ' throws, and the result is "".
                     If Not IsNothing(result("results")) Then
-                        Dim datapools As Object = JsonConvert.DeserializeObject(result("results").ToString().Replace("""[]""", """""").Replace("[]", """"""))
+                        Dim datapools As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(result("results").ToString()))
                         results = datapools(0)("id")
                     End If
                 End If
@@ -156,7 +160,7 @@ Namespace AICloud
                 ' both calls.
                 request.AddParameter("application/json", "{" & vbLf & vbTab & """label"": """ & label & """," & vbLf & vbTab & """content_type"": """ & ContentType & """," & vbLf & vbTab & """tags"":[""dk""]," & vbLf & vbTab & """content_md5"": """ & Md5Str & """" & vbLf & "}", ParameterType.RequestBody)
                 Dim response As IRestResponse = client.Execute(request)
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 If Not IsNothing(result) Then
                     glyntDoc.Id = result("id")
                     glyntDoc.content_md5 = result("content_md5")
@@ -324,7 +328,7 @@ Namespace AICloud
                 request.AddHeader("User-Agent", "PostmanRuntime/7.13.0")
                 request.AddHeader("Authorization", "Bearer " + token)
                 Dim response As IRestResponse = client.Execute(request)
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 Dim access_url As String = ""
                 If Not IsNothing(result) Then
                     ' If file_temp_url is absent, ToString below throws and the method returns "".
@@ -356,7 +360,7 @@ Namespace AICloud
                 ' The parse does not shape the return value. It only makes a non-JSON body throw,
                 ' which yields "". An empty body parses to Nothing and is returned unchanged as
                 ' "".
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 Dim results As String = ""
                 If Not IsNothing(result) Then
                     results = result("response")
@@ -386,7 +390,7 @@ Namespace AICloud
                 request.AddHeader("User-Agent", "PostmanRuntime/7.13.0")
                 request.AddHeader("Authorization", "Bearer " + token)
                 Dim response As IRestResponse = client.Execute(request)
-                Dim result As Object = JsonConvert.DeserializeObject(response.Content.Replace("""[]""", """""").Replace("[]", """"""))
+                Dim result As Object = JsonConvert.DeserializeObject(BlankEmptyArrays(response.Content))
                 Dim results As String = ""
                 ' The raw response text is returned unchanged. A body that failed to parse above
                 ' never reaches this point.
