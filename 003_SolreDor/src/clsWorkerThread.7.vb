@@ -325,7 +325,7 @@ Partial Public Class clsWorkerThread
             pageCount = tmpDoc.PageCount
 
             'Go through pagesarray and find Barcodes
-            For thisPage = 1 To tmpDoc.PageCount
+            For thisPage = 2 To tmpDoc.PageCount
                 If (threadPages(thisPage).BarcodePositions <> "") Then
 
                     ' BarcodePositions holds one "L,T,W,H" entry per barcode, separated by "|".
@@ -432,6 +432,9 @@ Partial Public Class clsWorkerThread
     ''' the document status. A null dataset or one with no tables counts as success.
     ''' </summary>
     Private Function ProcessWorkflows(ByRef inDoc As BatchItems, filename As String, strdestfile As String, inDocType As String, wfDataSet As DataSet) As Boolean
+        Dim myGDPDF As GdPicturePDF = Nothing
+        Dim myOrigGPDF As GdPicturePDF = Nothing
+        Dim status As GdPictureStatus
         Try
             If IsNothing(wfDataSet) Then Return True
             If wfDataSet.Tables.Count = 0 Then Return True
@@ -481,7 +484,6 @@ Partial Public Class clsWorkerThread
 
             Dim tmpGUID As String = inDoc.GUIID
 
-            Dim myGDPDF As GdPicturePDF
             Dim bln As Boolean = False
             WriteThreadLog("ProcessWorkflows:", 3)
             'instance levels
@@ -510,7 +512,7 @@ Partial Public Class clsWorkerThread
                 End If
             End If
 
-            Dim myOrigGPDF As GdPicturePDF = New GdPicturePDF
+            myOrigGPDF = New GdPicturePDF
 
             If (MiningProps(Me._ThreadId).WorkflowName <> "") Then
                 ' The original is loaded only when a workflow name is set. Image documents depend
@@ -547,7 +549,7 @@ Partial Public Class clsWorkerThread
                 ' Patterns whose name starts with "barcode" are handled through barcode positions,
                 ' not text search.
                 If tmppattern.ToLower.StartsWith("barcode") Then
-                    intFoundCount = RedactBarcodes(inDoc, myGDPDF, tmpmask, tmppattern)
+                    intFoundCount = RedactBarcodes(inDoc, If(bln, myOrigGPDF, myGDPDF), tmpmask, tmppattern)
                     intTotFoundText += intFoundCount
                     If intFoundCount > 0 Then
                         strWorkflow += intFoundCount.ToString & " " & tmppattern & "|"
@@ -690,7 +692,7 @@ Partial Public Class clsWorkerThread
                 If bln = True Then
                     myOrigGPDF.SaveToFile(strdestfile)
                 Else
-                    myGDPDF.SaveToFile(strdestfile)
+                    status = myGDPDF.SaveToFile(strdestfile)
                     myGDPDF.CloseDocument()
                     bln = False
                 End If
@@ -730,7 +732,7 @@ Partial Public Class clsWorkerThread
 
                 End If
 
-                myGDPDF.SaveToFile(strdestfile)
+                status = myGDPDF.SaveToFile(strdestfile)
                 myGDPDF.CloseDocument()
 
                 strStatus = "No Privacy Infractions found on " & strdestfile
@@ -749,10 +751,9 @@ Partial Public Class clsWorkerThread
                 DeleteSourceFile(inDoc)
             End If
 
-            Dim status As GdPictureStatus
-            ' GetStat reports the outcome of the most recent GdPicturePDF call, so it is read
-            ' before the final close.
-            status = myGDPDF.GetStat
+            ' A failed save is reported; otherwise GetStat reports the outcome of the most recent
+            ' GdPicturePDF call, so it is read before the final close.
+            If status = GdPictureStatus.OK Then status = myGDPDF.GetStat
 
             If status <> GdPictureStatus.OK Then
                 DBAddException(tmpGUID, "ProcessWorkflow", "Saving File", status.ToString)
@@ -767,6 +768,8 @@ Partial Public Class clsWorkerThread
             Return True
         Catch ex As Exception
             NotifyError("ProcessWorkflows: " & ex.Message)
+            If myGDPDF IsNot Nothing Then myGDPDF.CloseDocument()
+            If myOrigGPDF IsNot Nothing Then myOrigGPDF.CloseDocument()
             Return False
         End Try
 
