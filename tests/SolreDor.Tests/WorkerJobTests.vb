@@ -150,6 +150,21 @@ Public Class WorkerJobTests
         Assert.Equal(2, xml.Root.Elements("index1").Count)
     End Sub
 
+    ''' <summary>A privacy-workflow document whose output cannot be saved is recorded as an exception, not left as checked.</summary>
+    <Fact>
+    Public Sub PrivacyWorkflowRecordsAnOutputItCouldNotSave()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "", "Nothing private here")
+        UseMariaDBAudit()
+        ' the destination folder is never made, so the redacted copy has nowhere to go
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = "", .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "Default"}, LoadProcessingSettings("none"))
+        Dim row As DataRow = getDataSet("SELECT FileName, Status, Description FROM DocsProcessed", strPrivacyAuditConn, "mySQL").Tables(0).Rows.Cast(Of DataRow).Single(Function(r) r("FileName").ToString.StartsWith(root))
+        Assert.Equal("Exception", row("Status").ToString)
+        Assert.Equal("ProcessWorkflow: GenericError", row("Description").ToString)
+    End Sub
+
     <Fact>
     Public Sub WorkerConvertsAnImageToPdfAndThePdfToTif()
         Dim root As String = NewFolder()
