@@ -566,7 +566,7 @@ Partial Public Class clsWorkerThread
             If CumIfractions > 0 Then
                 NotifyInfractions(CumIfractions.ToString)
                 If inDocType.ToLower = "image" Then
-                    pdfGDDestFile.SaveToFile(strdestfile)
+                    gdstat = pdfGDDestFile.SaveToFile(strdestfile)
                 Else
                     gdstat = pdfGDWFile.SaveToFile(strdestfile)
                     pdfGDWFile.CloseDocument()
@@ -616,7 +616,7 @@ Partial Public Class clsWorkerThread
                 DeleteSourceFile(inDoc)
             End If
 
-            ' A failed save of pdfGDWFile is reported; otherwise GetStat reports its last call.
+            ' A failed save is reported; otherwise GetStat reports the last call on pdfGDWFile.
             If gdstat = GdPicture14.GdPictureStatus.OK Then gdstat = pdfGDWFile.GetStat()
             If gdstat <> GdPicture14.GdPictureStatus.OK Then
                 DBAddException(strGUID, "ProcessWorkflow", "Saving File", gdstat.ToString)
