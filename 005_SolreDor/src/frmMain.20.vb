@@ -247,9 +247,8 @@ Partial Public Class frmMain
 
             End If
         Catch ex As Exception
-            ' Any failure ends the handler quietly. Viewer and controls keep whatever state they
-            ' reached.
-            Return
+            ModuleComm.WriteLog("btnDocTypePrevious_Click: " & ex.Message, 1)
+            popupWarning(ex.Message)
         End Try
 
     End Sub
@@ -615,7 +614,7 @@ Partial Public Class frmMain
                     GetZoneLocations(zonelocation, zonex, zoney, zoneh, zonew, currentPage)
                     _gdPictureImaging.SelectPage(m_currentImage, currentPage)
                 Else
-                    _gdPictureImaging.SelectPage(m_currentImage, 1)
+                    _gdPictureImaging.SelectPage(m_currentImage, currentPage)
                 End If
 
                 ' The previous clip is released before it is replaced. ocrClip.tif in the

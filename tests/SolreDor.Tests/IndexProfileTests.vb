@@ -107,6 +107,27 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>Saving an internal profile in the editor keeps each field's stored default, here the filepath field's %filepath.</summary>
+    <Fact>
+    Public Sub SavingAnInternalProfileInTheEditorKeepsTheFieldsDefaults()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), stored As DataSet = Nothing
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          f.chkUseInternalProfiles.Checked = True
+                          DbJobTests.AnswerNext(Function(d) TypeOf d Is frmIndexSettings, Sub(d) CType(d, frmIndexSettings).cmdSave.PerformClick())
+                          f.btnEditIndexProfile.PerformClick()
+                      End Using
+                  End Sub)
+            stored = getDataSet("SELECT DefaultValue FROM dbindex WHERE IndexName='" & profile & "' AND FieldName='filepath'", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb", "access")
+            Assert.Equal("%filepath", stored.Tables(0).Rows(0)("DefaultValue").ToString)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ALoadedDocumentIsIndexedWithTheProfilesFields()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile()
@@ -141,6 +162,40 @@ Public Class IndexProfileTests
         End Try
     End Sub
 
+    ''' <summary>A dropdown whose source has a blank value before its default still shows the default, and the fields after it.</summary>
+    <Fact>
+    Public Sub ADropdownShowsItsDefaultPastABlankSourceValue()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = "", picked As String = "", fields As String = ""
+        Dim pdf As String = "/tmp/" & profile & ".pdf", db As String = "/tmp/" & profile & ".mdb"
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder, DropDownSourceTable, DropDownTextField) VALUES ('" &
+                                 profile & "', 'Colour', 'Text', 'Beta', Yes, 'Colour', 'DropDownBox', Yes, 0, 'Colours', 'Colour')", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password=", "access", resp), resp)
+        For Each sql As String In {"CREATE TABLE Colours (Colour VARCHAR(20))", "INSERT INTO Colours (Colour) VALUES ('')", "INSERT INTO Colours (Colour) VALUES ('Beta')"}
+            Assert.True(InsertRecord(sql, "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & db & "; User Id=; Password=", "access", resp), resp)
+        Next
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          IndexProps.IndexDBType = "Access"
+                          IndexProps.IndexDBName = db
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          picked = f.PanelIndexFile.Controls.OfType(Of ComboBox).Single.Text
+                          fields = String.Join(",", f.PanelIndexFile.Controls.OfType(Of TextBox).Select(Function(t) t.Tag))
+                      End Using
+                  End Sub)
+            Assert.Equal("Beta", picked)
+            Assert.Equal("Client,DocDate", fields)
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+            File.Delete(pdf) : File.Delete(db)
+        End Try
+    End Sub
+
     ''' <summary>A file-name template with capitals keeps them: Invoice_%Client names the document Invoice_Acme.pdf.</summary>
     <Fact>
     Public Sub TheIndexedFileNameKeepsTheCaseOfItsTemplate()
@@ -164,6 +219,40 @@ Public Class IndexProfileTests
                       End Using
                   End Sub)
             Assert.Equal({"Invoice_Acme.pdf"}, Directory.GetFiles(dest).Select(Function(p) Path.GetFileName(p)))
+        Finally
+            IndexProps = index : DeleteProfile(profile)
+            File.Delete(pdf)
+            Directory.Delete(dest, True)
+        End Try
+    End Sub
+
+    ''' <summary>With auto-index on, a field holding the no-OCR placeholder does not end the checks: an empty required field after it still stops the indexing.</summary>
+    <Fact>
+    Public Sub AnAutoIndexPlaceholderLeavesTheRequiredFieldsAfterItChecked()
+        Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = ""
+        Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb"
+        Assert.True(InsertRecord("UPDATE dbindex SET RegexRule='^[A-Z]+$' WHERE IndexName='" & profile & "' AND FieldName='Client'", conn, "access", resp), resp)
+        Assert.True(InsertRecord("UPDATE dbindex SET Required=Yes WHERE IndexName='" & profile & "' AND FieldName='DocDate'", conn, "access", resp), resp)
+        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile
+        Dim doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Directory.CreateDirectory(dest)
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.txtDocTypeDestFolder.Text = dest
+                          f.TabSettingsIndexing.PerformClick()
+                          f.combIndexProfile.SelectedItem = profile
+                          PickFile(pdf)
+                          f.btnDocsOpenFile.PerformClick()
+                          f.RibbonTabIndex.PerformClick()
+                          f.chkAutoIndex.Checked = True
+                          f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "NoOCRValue"
+                          f.btnIndexDoc2.PerformClick()
+                          Assert.Empty(Directory.GetFiles(dest))
+                          Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("required fields"))), String.Join(" / ", Shown))
+                      End Using
+                  End Sub)
         Finally
             IndexProps = index : DeleteProfile(profile)
             File.Delete(pdf)

@@ -88,6 +88,16 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub GenderPatternFindsWholeWordsOnly()
+        Dim pdf As New GdPicture14.GdPicturePDF
+        pdf.LoadFromFile(ComposerJobTests.MakePdf(Path.Combine(NewFolder(), "record.pdf"), "Gender: male, spouse female"))
+        Dim hits As New System.Windows.Forms.ListView
+        Assert.Equal(1, New clsWorkerThread(1).PDFImageGetRegexHitCount(pdf, "gender", "male", 1, hits, True, False))
+        Assert.Equal("male", hits.Items(0).Text)
+        pdf.CloseDocument()
+    End Sub
+
+    <Fact>
     Public Sub WorkerReleasesABarcodedPageUnderItsBarcodeAndCountsItCompleted()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
@@ -138,6 +148,21 @@ Public Class WorkerJobTests
         Assert.Equal(3, csv.Length)
         Dim xml = System.Xml.Linq.XDocument.Load(Directory.GetFiles(outFolder, "*.xml").Single)
         Assert.Equal(2, xml.Root.Elements("index1").Count)
+    End Sub
+
+    ''' <summary>A privacy-workflow document whose output cannot be saved is recorded as an exception, not left as checked.</summary>
+    <Fact>
+    Public Sub PrivacyWorkflowRecordsAnOutputItCouldNotSave()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "scan.png"), "", "Nothing private here")
+        UseMariaDBAudit()
+        ' the destination folder is never made, so the redacted copy has nowhere to go
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Invoices", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+                 .BackupFolder = "", .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "Default"}, LoadProcessingSettings("none"))
+        Dim row As DataRow = getDataSet("SELECT FileName, Status, Description FROM DocsProcessed", strPrivacyAuditConn, "mySQL").Tables(0).Rows.Cast(Of DataRow).Single(Function(r) r("FileName").ToString.StartsWith(root))
+        Assert.Equal("Exception", row("Status").ToString)
+        Assert.Equal("ProcessWorkflow: GenericError", row("Description").ToString)
     End Sub
 
     <Fact>
@@ -215,6 +240,19 @@ Public Class WorkerJobTests
                 If r(0).ToString = name Then dbUpdateDocumentStatus(r(1).ToString, "Deleted", "", 0)
             Next
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub PlainFileWhoseReleaseFailsKeepsItsSource()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        Dim scan As String = Path.Combine(inFolder, "scan.png")
+        MakePage(scan, "", "")
+        UseMariaDBAudit()
+        ' no cloud connection of that name: the release fails
+        RunBatch(inFolder, New MiningDef With {.DocumentType = "Plain", .SourceFolder = inFolder, .DestinationFolder = "CloudService:NoSuchStore",
+                 .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "", .FolderString = "", .WorkflowName = ""}, LoadProcessingSettings("none"))
+        Assert.True(File.Exists(scan))
     End Sub
 
     <Fact>
