@@ -47,6 +47,16 @@ Public Class IndexProfileTests
         editor.btnIndexAdd.PerformClick()
     End Sub
 
+    ''' <summary>As a user does: the destination folder and profile are set, the PDF is opened and the Index tab is shown.</summary>
+    Private Shared Sub OpenForIndexing(f As frmMain, profile As String, pdf As String, dest As String)
+        f.txtDocTypeDestFolder.Text = dest
+        f.TabSettingsIndexing.PerformClick()
+        f.combIndexProfile.SelectedItem = profile
+        PickFile(pdf)
+        f.btnDocsOpenFile.PerformClick()
+        f.RibbonTabIndex.PerformClick()
+    End Sub
+
     Private Shared Function FieldList() As String
         If Not LoadIndexSettings() Then Return ""
         Return String.Join(",", IndexDataSet.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("FieldName") & ":" & r("DataType")))
@@ -138,12 +148,7 @@ Public Class IndexProfileTests
         Try
             OnSta(Sub()
                       Using f As frmMain = OpenMainWindow()
-                          f.txtDocTypeDestFolder.Text = dest
-                          f.TabSettingsIndexing.PerformClick()
-                          f.combIndexProfile.SelectedItem = profile
-                          PickFile(pdf)
-                          f.btnDocsOpenFile.PerformClick()
-                          f.RibbonTabIndex.PerformClick()
+                          OpenForIndexing(f, profile, pdf, dest)
                           fields = String.Join(",", f.PanelIndexFile.Controls.OfType(Of TextBox).Select(Function(t) t.Tag))
                           f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "O'Neil"
                           f.btnIndexDoc2.PerformClick()
@@ -207,12 +212,7 @@ Public Class IndexProfileTests
         Try
             OnSta(Sub()
                       Using f As frmMain = OpenMainWindow()
-                          f.txtDocTypeDestFolder.Text = dest
-                          f.TabSettingsIndexing.PerformClick()
-                          f.combIndexProfile.SelectedItem = profile
-                          PickFile(pdf)
-                          f.btnDocsOpenFile.PerformClick()
-                          f.RibbonTabIndex.PerformClick()
+                          OpenForIndexing(f, profile, pdf, dest)
                           f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "Acme"
                           f.btnIndexDoc2.PerformClick()
                           Assert.True(WaitFor(Function() Shown.Any(Function(m) m.Contains("Indexed as " & dest))), String.Join(" / ", Shown))
@@ -240,12 +240,7 @@ Public Class IndexProfileTests
         Try
             OnSta(Sub()
                       Using f As frmMain = OpenMainWindow()
-                          f.txtDocTypeDestFolder.Text = dest
-                          f.TabSettingsIndexing.PerformClick()
-                          f.combIndexProfile.SelectedItem = profile
-                          PickFile(pdf)
-                          f.btnDocsOpenFile.PerformClick()
-                          f.RibbonTabIndex.PerformClick()
+                          OpenForIndexing(f, profile, pdf, dest)
                           f.chkAutoIndex.Checked = True
                           f.PanelIndexFile.Controls.OfType(Of TextBox).First(Function(t) t.Tag = "Client").Text = "NoOCRValue"
                           f.btnIndexDoc2.PerformClick()
