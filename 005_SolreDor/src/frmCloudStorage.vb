@@ -29,9 +29,8 @@ Public Class frmCloudStorage
         txtCloud2.Text = instring2
         txtCloud3.Text = instring3
         txtCloud4.Text = instring4
-        ' These copies are what the Dropbox, Google Drive and OneDrive authorization reads as
-        ' client ID and secret, so changes typed into txtCloud1/txtCloud2 after opening are not
-        ' used there.
+        ' These copies hold the values passed at construction; authorization reads the
+        ' textboxes, so changes typed into txtCloud1/txtCloud2 after opening are used there.
         oathField1 = inString1
         oathField2 = instring2
         oathField3 = instring3
@@ -178,8 +177,8 @@ Public Class frmCloudStorage
             Case "amazons3"
                 Amazons31.AccessKey = txtCloud1.Text
                 Amazons31.SecretKey = txtCloud2.Text
-                ' The bucket comes from the value passed at construction, not from txtCloud3.
-                Amazons31.Bucket = oathField3
+                ' The bucket comes from txtCloud3, so a value typed after opening is used.
+                Amazons31.Bucket = txtCloud3.Text
                 cmbAWSBuckets.Visible = True
                 lblawsBuckets.Visible = True
                 cmbAWSBuckets.Items.Clear()
@@ -225,8 +224,8 @@ Public Class frmCloudStorage
                 Box1.Authorization = oathField4
 
             Case "dropbox"
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://www.dropbox.com/oauth2/authorize"
                 Oauth1.ServerTokenURL = "https://api.dropboxapi.com/oauth2/token"
                 Try
@@ -246,8 +245,8 @@ Public Class frmCloudStorage
                 Dropbox1.Authorization = oathField4
 
             Case "googledrive"
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://accounts.google.com/o/oauth2/auth"
                 Oauth1.ServerTokenURL = "https://accounts.google.com/o/oauth2/token"
                 Oauth1.AuthorizationScope = "https://www.googleapis.com/auth/drive"
@@ -266,8 +265,8 @@ Public Class frmCloudStorage
                 Googledrive1.Authorization = oathField4
 
             Case "onedrive"
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://login.microsoftonline.com/common/oauth2/v2.0/authorize"
                 Oauth1.ServerTokenURL = "https://login.microsoftonline.com/common/oauth2/v2.0/token"
                 Oauth1.AuthorizationScope = "offline_access files.readwrite files.readwrite.all"
@@ -311,6 +310,7 @@ Public Class frmCloudStorage
         ' txtCloud4 must hold the library's title, since the lookup is done by title.
         Dim documents = context.Web.Lists.GetByTitle(libraryName).RootFolder
         GetFoldersAndFiles(documents, context)
+        context.Dispose()
 
     End Sub
     Private Sub GetFoldersAndFiles(ByVal mainFolder As Folder, clientContext As ClientContext)

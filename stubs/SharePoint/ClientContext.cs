@@ -21,7 +21,7 @@ namespace Microsoft.SharePoint.Client
         public NetworkCredential GetCredential(Uri uri, string authType) => credential;
     }
 
-    public class ClientContext
+    public class ClientContext : IDisposable
     {
         readonly string url;
 
@@ -42,6 +42,9 @@ namespace Microsoft.SharePoint.Client
             request.Timeout = 30000;
             request.GetResponse().Dispose();
         }
+
+        /// <summary>Holds no connection between queries, so there is nothing to release.</summary>
+        public void Dispose() { }
     }
 
     public class Web
