@@ -545,7 +545,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
-
+            MsgBox("Load Document Type Error:" & ex.Message, MsgBoxStyle.Exclamation)
         End Try
 
     End Sub
