@@ -185,6 +185,7 @@ Partial Public Class frmMain
             ModuleStartUp.SaveINISetting(iniFile, "General", "SequenceFileName", DocTypeProps.SequenceFileName)
             ModuleStartUp.SaveINISetting(iniFile, "General", "MouseWheelMode", IRSession.MouseWheelMode.ToString)
             ModuleStartUp.SaveINISetting(iniFile, "General", "RejectToQA", IRSession.RejectToQA.ToString)
+            ModuleStartUp.SaveINISetting(iniFile, "General", "RejectToSource", IRSession.RejectToSource.ToString)
             ModuleStartUp.SaveINISetting(iniFile, "General", "RejectToDest", IRSession.RejectToDest.ToString)
             ModuleStartUp.SaveINISetting(iniFile, "General", "pdfGreyscale", DocTypeProps.PDFGreyscale.ToString)
             ModuleStartUp.SaveINISetting(iniFile, "General", "pdfcolor", DocTypeProps.PDFColor.ToString)
