@@ -264,15 +264,14 @@ Partial Public Class frmWatchFolder
             ' enabled.
             i = ProfileDataSet.Tables(0).Rows.Count
             Dim PDFrow As DataRow
-            ' Indices 0 to 20, so the duplicate-folder check has one slot per profile for at most
-            ' 21 profiles.
-            Dim TempDir(20), TempStr(20), sampleFile As String
+            ' Sized from the row count, so the duplicate-folder check has one slot per profile.
+            Dim TempDir(i), TempStr(i), sampleFile As String
             Dim RSMSID As Integer
             If i > 0 Then
                 For n = 0 To i - 1
                     PDFrow = ProfileDataSet.Tables(0).Rows(n)
                     RSMSID = CInt(PDFrow("ID"))
-                    Dim displayName As String = CStr(PDFrow("DocClassName"))
+                    Dim displayName As String = If(IsDBNull(PDFrow("DocClassName")), "", CStr(PDFrow("DocClassName")))
 
                     Dim RSMSTempID As Integer = CInt(PDFrow("ID"))
                     sampleFile = CStr(PDFrow("SampleFile"))
