@@ -126,7 +126,7 @@ Partial Public Class frmWatchFolder
                                     End If
                                 End If
 
-                                If (System.IO.Directory.Exists(MiningPropsArray(loopCtr).DestinationFolder) = True) Or Not MiningPropsArray(loopCtr).DestinationFolder.ToLower.Contains("CloudService:") Then
+                                If (System.IO.Directory.Exists(MiningPropsArray(loopCtr).DestinationFolder) = True) Or MiningPropsArray(loopCtr).DestinationFolder.ToLower.Contains("cloudservice:") Then
                                     If (System.IO.Directory.Exists(MiningPropsArray(loopCtr).BackupFolder)) Or (MiningPropsArray(loopCtr).MoveToBackup = False) Then
                                         If System.IO.Directory.Exists(MiningPropsArray(loopCtr).SourceFolder) Then
                                             WriteLog("Calling CollectFiles" + MiningPropsArray(loopCtr).SourceFolder, 4)
@@ -244,13 +244,12 @@ Partial Public Class frmWatchFolder
                     ElseIf numThreads = 4 Then
                         If TreeGXThreads.Nodes(0).Nodes(0).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(1).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(2).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(3).Text.ToLower.Contains("idle") Then
                             CircularProgress1.ProgressColor = Color.White
-
+                            TimerWatch.Start()
+                            CircularProgress1.IsRunning = True
+                        Else
                             CircularProgress1.IsRunning = False
                             Me.CircularProgress1.Visible = False
                             btnStart.Enabled = True
-                        Else
-                            TimerWatch.Start()
-                            CircularProgress1.IsRunning = True
                         End If
                     End If
                 End If
