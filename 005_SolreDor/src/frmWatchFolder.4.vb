@@ -222,6 +222,15 @@ Partial Public Class frmWatchFolder
                         IRServices.COnvertHTMLtoPDF(filePath, sString)
                         Me.Cursor = System.Windows.Forms.Cursors.Default
                         filePath = sString
+                        rtbLogging.Text = rtbLogging.Text & "   Converting PDF to TIF" & vbCrLf
+                        nImages = IRServices.ConvertPDF2TIF(filePath, extractedFile, False, PBarPage, lblPage)
+                        If nImages = 0 Then
+                            DBAddException(UniqueID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                            RejectFile(UniqueID, workingFile, 0)
+                            Continue For
+                        Else
+                            ActiveFile.ActiveImage = extractedFile
+                        End If
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         docType = "image"
                         ' ActiveImage is the original image, not the extracted TIF.
