@@ -281,10 +281,10 @@ Partial Public Class frmWatchFolder
                 For ip As Integer = 0 To nProfiles - 1
                     _row = ProfileDataSet.Tables(0).Rows(ip)
                     Dim _id As Integer = CInt(_row("ID"))
-                    ' Only WorkflowName is checked for DBNull. A null in any other column throws
-                    ' here, and the Catch logs it, leaving the tree partly filled and btnStart
-                    ' unchanged.
-                    Dim sClass As String = CStr(_row("DocClassName"))
+                    ' WorkflowName and DocClassName are checked for DBNull. A null in any other
+                    ' column throws here, and the Catch logs it, leaving the tree partly filled and
+                    ' btnStart unchanged.
+                    Dim sClass As String = If(IsDBNull(_row("DocClassName")), "", CStr(_row("DocClassName")))
                     Dim docid As Integer = CInt(_row("ID"))
                     Dim SampleFile As String = CStr(_row.Item("SampleFile"))
                     Dim srcFolder As String = CStr(_row("SourceFolder"))
