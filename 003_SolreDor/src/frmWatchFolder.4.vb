@@ -118,7 +118,7 @@ Partial Public Class frmWatchFolder
                                     End If
                                 End If
 
-                                If Directory.Exists(MiningPropsArray(j).DestinationFolder) Or MiningPropsArray(j).DestinationFolder.ToLower.Contains("CloudService:") = False Then
+                                If Directory.Exists(MiningPropsArray(j).DestinationFolder) Or MiningPropsArray(j).DestinationFolder.ToLower.Contains("cloudservice:") Then
                                     ' Directory.Exists returns False for an empty path, so
                                     ' MoveToBackup with no BackupFolder is reported as a missing
                                     ' backup folder and the profile is skipped.
@@ -245,17 +245,17 @@ Partial Public Class frmWatchFolder
                             btnStart.Enabled = True
                         End If
                     ElseIf maxprocs = 4 Then
-                        ' This needs four child nodes. When all four are idle, the spinner stops
-                        ' and Start is re-enabled without restarting the timer, and any busy
-                        ' thread restarts it.
+                        ' This needs four child nodes. As with two threads, the timer restarts
+                        ' only when all four are idle; otherwise the spinner stops and Start is
+                        ' re-enabled.
                         If TreeGXThreads.Nodes(0).Nodes(0).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(1).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(2).Text.ToLower.Contains("idle") And TreeGXThreads.Nodes(0).Nodes(3).Text.ToLower.Contains("idle") Then
                             CircularProgress1.ProgressColor = Color.White
+                            TimerWatch.Start()
+                            CircularProgress1.IsRunning = True
+                        Else
                             CircularProgress1.IsRunning = False
                             CircularProgress1.Visible = False
                             btnStart.Enabled = True
-                        Else
-                            TimerWatch.Start()
-                            CircularProgress1.IsRunning = True
                         End If
                     End If
 
