@@ -217,14 +217,22 @@ Partial Public Class frmWatchFolder
                             RejectFile(tmpUUID, NewFilePath, 0)
                             Continue For
                         End If
-                    ' HTML is only turned into a PDF here. No TIF is made, ActiveImage and
-                    ' ContentType are not set, and the result is not checked.
+                    ' HTML is turned into a PDF and then into the TIF that mining reads.
+                    ' ContentType is not set, and the PDF conversion result is not checked.
                     Case ".HTML", ".HTM"
 
                         Me.Cursor = Cursors.WaitCursor
                         IRServices.COnvertHTMLtoPDF(NewFilePath, tmpPath)
                         Me.Cursor = Cursors.Default
                         NewFilePath = tmpPath
+                        rtbLogging.Text &= "   Converting PDF to TIF" & System.Environment.NewLine
+                        numpages = IRServices.ConvertPDF2TIF(NewFilePath, SDSImagepath, False, PBarPage, lblPage)
+                        If numpages = 0 Then
+                            ModDB.DBAddException(tmpUUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                            RejectFile(tmpUUID, SourceFilePath, 0)
+                            Continue For
+                        End If
+                        ActiveFile.ActiveImage = SDSImagepath
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         ContentType = "image"
                         ActiveFile.ActiveImage = NewFilePath
