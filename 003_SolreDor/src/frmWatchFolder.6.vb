@@ -197,6 +197,14 @@ Partial Public Class frmWatchFolder
                     End If
                     Cursor = Cursors.Default
                     FileName = newFileName
+                    rtbLogging.Text &= "   -Converting PDF to TIF" & vbCrLf
+                    xIMGNumPages = IRServices.ConvertPDF2TIF(FileName, tempOCRFile, False, PBarPage, lblPage)
+                    If xIMGNumPages = 0 Then
+                        DBAddException(fileGUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                        RejectFile(fileGUID, tiffFile, 0)
+                        Continue For
+                    End If
+                    ActiveFile.ActiveImage = tempOCRFile
                 ElseIf FileExt = ".tif" OrElse FileExt = ".tiff" OrElse FileExt = ".jpg" OrElse FileExt = ".jpeg" OrElse FileExt = ".png" Then
                     DocType = "image"
                     ActiveFile.ActiveImage = FileName
