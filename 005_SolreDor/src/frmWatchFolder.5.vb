@@ -203,8 +203,8 @@ Partial Public Class frmWatchFolder
                                 ActiveFile.ActiveImage = tifname
                             End If
 
-                        ' The HTML branch produces only a PDF. It writes no TIF and does not set
-                        ' PageCount or ActiveImage. A failed conversion rejects the file.
+                        ' The HTML branch converts to PDF and then to the TIF that mining reads.
+                        ' A failed conversion rejects the file.
                         Case ".HTML", ".HTM"
                             Me.Cursor = Cursors.WaitCursor
                             If IRServices.COnvertHTMLtoPDF(sourcefile, newFileName) = False Then
@@ -215,6 +215,14 @@ Partial Public Class frmWatchFolder
                             End If
                             Me.Cursor = Cursors.Default
                             sourcefile = newFileName
+                            rtbLogging.Text = rtbLogging.Text & "   -Converting PDF to TIF" & vbCrLf
+                            PageCount = IRServices.ConvertPDF2TIF(sourcefile, tifname, False, PBarPage, lblPage)
+                            If PageCount = 0 Then
+                                DBAddException(DocumentGUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                                RejectFile(DocumentGUID, ProcessPath, 0)
+                                Continue For
+                            End If
+                            ActiveFile.ActiveImage = tifname
 
                         Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                             DocType = "image"
