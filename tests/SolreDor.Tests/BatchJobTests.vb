@@ -148,6 +148,27 @@ Public Class BatchJobTests
     End Sub
 
     ''' <summary>
+    ''' A settings DB with more than 21 profiles (22 here besides the default one), each with its own
+    ''' source folder, shows every one of them on the watch screen, and Start stays available.
+    ''' </summary>
+    <Fact>
+    Public Sub WatchScreenListsEveryProfileBeyondTheTwentyFirst()
+        Dim id As String = Guid.NewGuid.ToString("N").Substring(0, 8), root As String = WorkerJobTests.NewFolder()
+        Dim names As String() = Enumerable.Range(1, 22).Select(Function(n) "Many" & id & n.ToString("00")).ToArray
+        Isolated(names, Sub()
+                            For n As Integer = 0 To names.Length - 1
+                                MakeProfile(names(n), New MiningDef With {.SourceFolder = Path.Combine(root, n.ToString, "in"), .DestinationFolder = Path.Combine(root, n.ToString, "out"),
+                                                                          .FileRenameString = "%filename", .FolderString = "", .WorkflowName = ""})
+                            Next
+                            Using f As frmMain = OpenMainWindow()
+                                Dim watch As frmWatchFolder = WatchScreen(f)
+                                Assert.Equal(names, watch.AdvTreeDocTypes.Nodes(0).Nodes.Cast(Of DevComponents.AdvTree.Node).Select(Function(n) n.Text).Where(Function(n) n.StartsWith("Many" & id)).OrderBy(Function(n) n).ToArray)
+                                Assert.True(watch.btnStart.Enabled)
+                            End Using
+                        End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The manual batch runs the files of its folder under the profile of slot 0, which Start loads, into
     ''' its own destination folder (not the profile's), and ends with the button back and "Batch Complete".
     ''' </summary>
