@@ -737,6 +737,8 @@ Partial Public Class frmMain
 
         Catch ex As Exception
 
+            enableDocTypeEditing(False)
+            popupWarning(ex.Message)
 
         End Try
 
