@@ -457,7 +457,7 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Loads the selected doc-type profile for editing. Root nodes only enable the editing
-    ''' controls. If no node is selected, tnode is Nothing and the Catch ends the method.
+    ''' controls. If no node is selected or the load fails, the Catch turns editing off and shows the error.
     ''' </summary>
     Private Sub btnDocTypeEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDocTypeEdit.Click
         Try
@@ -527,6 +527,8 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            enableDocTypeEditing(False)
+            popupWarning(ex.Message)
         End Try
     End Sub
 
