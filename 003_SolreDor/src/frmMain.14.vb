@@ -502,7 +502,8 @@ Partial Public Class frmMain
             ElseIf AdvTreeDocTypes.SelectedNode.DataKeyString.ToLower.Contains("document") Then
             End If
         Catch ex As Exception
-
+            enableDocTypeEditing(False)
+            popupWarning(ex.Message)
         End Try
     End Sub
     Private Sub btnMiningPan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMiningPan.Click
