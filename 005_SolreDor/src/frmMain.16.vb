@@ -356,8 +356,8 @@ Partial Public Class frmMain
         LoadWatch()
     End Sub
     ''' <summary>
-    ''' Each call creates a new embedded frmWatchFolder, adds it to the watch panel and hooks its
-    ''' FileSenttoQA event again.
+    ''' The first call creates the embedded frmWatchFolder, adds it to the watch panel and hooks its
+    ''' FileSenttoQA event; later calls show that form again.
     ''' </summary>
     Private Sub LoadWatch()
         Try
@@ -546,8 +546,8 @@ Partial Public Class frmMain
             DocTypeProps = LoadProcessingSettings(qadoctype)
             If MiningProps.BarcodeMining Then
                 ' Barcodes are re-read from a fresh render of the current PDF page at RenderDPI (an
-                ' image file is loaded directly), saved as a temp TIFF. The GdPicture image is
-                ' released once the file is written.
+                ' image file is loaded directly), saved as a temp TIFF that is deleted once read.
+                ' The GdPicture image is released once the file is written.
                 Dim tempTiffPath As String = Temp_Path() & "\" & Guid.NewGuid.ToString & ".tif"
                 Dim img As Integer
                 If IO.Path.GetExtension(strSourcePDFnew).ToLower = ".pdf" Then
@@ -560,6 +560,7 @@ Partial Public Class frmMain
                 _gdPictureImaging.ReleaseGdPictureImage(img)
                 Dim intCount As Integer = 1
                 IRServices.ReadBarcodes(tempTiffPath, 1, intCount)
+                File.Delete(tempTiffPath)
                 Dim strPageBarcodeType As String
 
                 Dim strBarcodes As String
