@@ -519,7 +519,7 @@ Partial Public Class frmMain
 
             ' For a .pdf this renders a page of GDcurrentPDF at RenderDPI; an image file is loaded
             ' directly. The image is saved into a TIFF with a fresh GUID name, and
-            ' barcodes are read from that file rather than from the source.
+            ' barcodes are read from that file rather than from the source; it is deleted once read.
             If MiningProps.BarcodeMining = True Then
                 Dim newJob As String = Temp_Path() & "\" & Guid.NewGuid.ToString & ".tif"
                 If Path.GetExtension(strRedactedFile).ToLower = ".pdf" Then
@@ -533,6 +533,7 @@ Partial Public Class frmMain
                 ' on disk is needed for barcode reading.
                 _gdPictureImaging.ReleaseGdPictureImage(intImageID)
                 IRServices.ReadBarcodes(newJob, 1, intPageNo)
+                File.Delete(newJob)
 
                 If IRServices.PageData(1) <> "" Then
                     strProducedJSON = IRServices.PageBarcodePositions(1)
