@@ -633,7 +633,7 @@ Partial Public Class frmMain
 
             If MiningProps.BarcodeMining Then
                 strBarcodeVals = txtResultsBarcodes.Text
-                dbUpdateDocumentBarMining(strguid, strBarcodeVals, strBarcodeConf, MiningProps.FileRenameString, MiningProps.FolderString)
+                dbUpdateDocumentBarMining(strguid, strBarcodeVals, txtResultsBarConfidence.Text, MiningProps.FileRenameString, MiningProps.FolderString)
             End If
 
             strTextVals = ""
