@@ -565,7 +565,7 @@ Partial Public Class frmMain
             'Check if there is a barcode tobe added in metadata
             If MiningProps.BarcodeMining Then
                 strBarNewFile = txtResultsBarcodes.Text
-                dbUpdateDocumentBarMining(strOriginPDF, strBarNewFile, tmpbarmeta, MiningProps.FileRenameString, MiningProps.FolderString)
+                dbUpdateDocumentBarMining(strOriginPDF, strBarNewFile, txtResultsBarConfidence.Text, MiningProps.FileRenameString, MiningProps.FolderString)
 
             End If
 
