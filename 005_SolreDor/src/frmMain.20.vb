@@ -173,7 +173,7 @@ Partial Public Class frmMain
             gdviewerminingOverview.SetVScrollBarPosition(0)
 
             ' The barcode reader works from a file. A new GUID name keeps one click's TIFF from
-            ' overwriting another's.
+            ' overwriting another's; the file is deleted once read.
             Dim barcodefile As String = Temp_Path() & Guid.NewGuid().ToString & ".tif"
             If MiningProps.BarcodeMining = True Then
 
@@ -189,6 +189,7 @@ Partial Public Class frmMain
                 IRServices.Page(1) = ""
                 IRServices.PageBarcodeType(1) = ""
                 IRServices.ReadBarcodes(barcodefile, 1, 1)
+                File.Delete(barcodefile)
                 txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                 txtBarcodeExtraction.Text = IRServices.Page(1)
                 txtBarcodeType.Text = IRServices.PageBarcodeType(1)
@@ -774,6 +775,7 @@ Partial Public Class frmMain
         End If
         ' The button stays disabled until it is enabled again elsewhere.
         btnDocTypeDeleteZone.Enabled = False
+        If regionExists = False Then Exit Sub
 
         Select Case zoneIndex
             Case 1
@@ -786,8 +788,8 @@ Partial Public Class frmMain
                 txtSimpleField3.Tag = ""
                 lblZone3Regex.Text = ""
             Case 4
-                txtSimpleField5.Tag = ""
-                lblZone5Regex.Text = ""
+                txtSimpleField4.Tag = ""
+                lblZone4Regex.Text = ""
             Case 5
                 txtSimpleField5.Tag = ""
                 lblZone5Regex.Text = ""
