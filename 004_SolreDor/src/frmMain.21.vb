@@ -425,6 +425,7 @@ Partial Public Class frmMain
 
 
         btnDocTypeDeleteZone.Enabled = False
+        If Not blnSelected Then Exit Sub
 
         Select Case intRegionId
             Case 1
