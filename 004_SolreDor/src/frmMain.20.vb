@@ -392,6 +392,7 @@ Partial Public Class frmMain
             IRServices.PageText(1) = ""
             IRServices.PageBarcodeType(1) = ""
             IRServices.ReadBarcodes(tmpPath, 1, 1, tsProgressBar)
+            File.Delete(tmpPath)
             tmpConf = IRServices.PageConfidence(1)
             tmpText = IRServices.PageText(1)
             txtBarcodeConfidence.Text = tmpConf
@@ -504,6 +505,7 @@ Partial Public Class frmMain
                 IRServices.PageText(1) = ""
                 IRServices.PageBarcodeType(1) = ""
                 IRServices.ReadBarcodes(tmpPath, 1, 1, tsProgressBar)
+                File.Delete(tmpPath)
                 tmpConf = IRServices.PageConfidence(1)
                 tmpText = IRServices.PageText(1)
                 txtBarcodeConfidence.Text = tmpConf
