@@ -509,6 +509,7 @@ Partial Public Class frmMain
             IRServices.PageExtraction(1) = ""
             IRServices.PageBarcodeType(1) = ""
             IRServices.ReadBarcodes(strTemp, 1, 1)
+            File.Delete(strTemp)
             txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
             txtBarcodeExtraction.Text = IRServices.PageExtraction(1)
             txtBarcodeType.Text = IRServices.PageBarcodeType(1)
