@@ -499,6 +499,7 @@ Partial Public Class frmMain
             IRServices(1) = ""
             IRServices.PageBarcodeType(1) = ""
             results = IRServices.ReadBarcodes(rndFile, 1, 1)
+            File.Delete(rndFile)
             txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
             txtBarcodeExtraction.Text = IRServices(1)
             txtBarcodeType.Text = IRServices.PageBarcodeType(1)
