@@ -111,6 +111,7 @@ Partial Public Class frmMain
                 IRServices.PageBarcodeType(1) = ""
 
                 BarcodeGeneration = IRServices.ReadBarcodes(tmpPath, 1, 1)
+                IO.File.Delete(tmpPath)
                 txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                 txtBarcodeExtraction.Text = IRServices(1)
                 txtBarcodeType.Text = IRServices.PageBarcodeType(1)
@@ -627,6 +628,7 @@ Partial Public Class frmMain
 
         End If
         btnDocTypeDeleteZone.Enabled = False
+        If Not blnzoneselected Then Exit Sub
 
         Select Case intSelectedZone
 
@@ -640,8 +642,8 @@ Partial Public Class frmMain
                 txtSimpleField3.Tag = ""
                 lblZone3Regex.Text = ""
             Case 4
-                txtSimpleField5.Tag = ""
-                lblZone5Regex.Text = ""
+                txtSimpleField4.Tag = ""
+                lblZone4Regex.Text = ""
             Case 5
                 txtSimpleField5.Tag = ""
                 lblZone5Regex.Text = ""
