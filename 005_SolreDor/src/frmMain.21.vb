@@ -55,11 +55,11 @@ Partial Public Class frmMain
         Dim anchor As String = txtAnchorWord.Text
         For Each letter As Char In anchor
             If Not alphabet.Contains(letter) Then
-                ' This removes the character before the caret, on the assumption that the rejected
-                ' character was just typed there. Assigning Text raises this handler again, so the
-                ' shortened text is checked once more.
-                txtAnchorWord.Text = txtAnchorWord.Text.Remove(txtAnchorWord.SelectionStart - 1, 1)
+                ' This removes the first rejected character. Assigning Text raises this handler
+                ' again, so the shortened text is checked once more.
+                txtAnchorWord.Text = anchor.Remove(anchor.IndexOf(letter), 1)
                 txtAnchorWord.Select(txtAnchorWord.Text.Length, 0)
+                Exit For
             End If
         Next
         ' AnchorString is stored only after the filtering, so it holds nothing but ASCII letters A
@@ -74,8 +74,8 @@ Partial Public Class frmMain
     Private Sub btnQCClearAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClear2.Click
         Try
             If MsgBox("Are you sure you want to permanently remove all quality control files?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
-                ' The database is cleared first. If that throws, the catch skips the UI reset, so
-                ' the tree still lists the files.
+                ' The database is cleared first. If that throws, the catch skips the UI reset and
+                ' shows the error, so the tree still lists the files.
                 ModDB.dbClearQCFiles()
                 ' This assumes the QC tree has a root node at index 0. Only its children are
                 ' removed.
@@ -88,7 +88,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
-
+            popupWarning("Warning " & ex.Message)
         End Try
     End Sub
 
@@ -638,7 +638,6 @@ Partial Public Class frmMain
             cmbDestCloud.Visible = False
             txtDocTypeDestFolder.Enabled = True
 
-            cmbSourceCloud.Visible = False
         End If
     End Sub
 End Class
