@@ -13,11 +13,11 @@ Partial Public Class frmMain
         Dim anchor As String = txtAnchorWord.Text
         For Each letter As Char In anchor
             If Not alphabet.Contains(letter) Then
-                ' This removes the character before the caret, on the assumption that the rejected
-                ' character was just typed there. Assigning Text raises this handler again, so the
-                ' shortened text is checked once more.
-                txtAnchorWord.Text = txtAnchorWord.Text.Remove(txtAnchorWord.SelectionStart - 1, 1)
+                ' This removes the first rejected character. Assigning Text raises this handler
+                ' again, so the shortened text is checked once more.
+                txtAnchorWord.Text = anchor.Remove(anchor.IndexOf(letter), 1)
                 txtAnchorWord.Select(txtAnchorWord.Text.Length, 0)
+                Exit For
             End If
         Next
         ' AnchorString is stored only after the filtering, so it holds nothing but ASCII letters A
@@ -132,7 +132,6 @@ Partial Public Class frmMain
             cmbDestCloud.Visible = False
             txtDocTypeDestFolder.Enabled = True
 
-            cmbSourceCloud.Visible = False
         End If
     End Sub
 
