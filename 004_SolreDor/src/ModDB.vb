@@ -294,8 +294,10 @@ Module ModDB
     End Function
 
     Public Sub dbClearQCFiles()
-        ExecSql(AuditConn, AuditType, "UPDATE DocsProcessed SET Status='Deleted' WHERE Status='QC'")
-        ExecSql(AuditConn, AuditType, "DELETE FROM FileInfractions WHERE Status='QC' OR Status='Releasing'")
+        Dim docs As Integer = ExecSql(AuditConn, AuditType, "UPDATE DocsProcessed SET Status='Deleted' WHERE Status='QC'")
+        Dim infractions As Integer = ExecSql(AuditConn, AuditType, "DELETE FROM FileInfractions WHERE Status='QC' OR Status='Releasing'")
+        ' ExecSql logs a failure and returns -1; it is raised so the QC screen shows it and keeps its tree.
+        If docs < 0 OrElse infractions < 0 Then Throw New Exception("The quality control files could not be cleared in the database.")
     End Sub
 
     ''' <summary>

@@ -558,7 +558,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
-
+            popupWarning("Warning " & ex.Message)
         End Try
     End Sub
 
