@@ -158,4 +158,17 @@ Public Class FormHandlerTests
                   End Using
               End Sub)
     End Sub
+
+    ''' <summary>An anchor word pasted with a space in it loses the space and keeps all its letters.</summary>
+    <Fact>
+    Public Sub AnAnchorWordPastedWithASpaceKeepsItsLetters()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.txtAnchorWord.Text = ""
+                      f.txtAnchorWord.SelectedText = "Invoice No"
+                      Assert.Equal("InvoiceNo", f.txtAnchorWord.Text)
+                      Assert.Equal("InvoiceNo", MiningProps.AnchorString)
+                  End Using
+              End Sub)
+    End Sub
 End Class
