@@ -547,6 +547,7 @@ Partial Public Class frmWatchFolder
                 If FileInUse(InFile) Then
                     mvarExceptionCount += 1
                     DBAddException(inGUID, "FileInUse", "Open File", "File is in use by another process")
+                    Return False
                 Else
                     MoveFile(InFile, outDestPath)
                 End If
