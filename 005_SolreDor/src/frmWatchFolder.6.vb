@@ -208,7 +208,6 @@ Partial Public Class frmWatchFolder
                     inPDF.SwapPages(intCurrentZone, inPDF.GetPageCount)
                     inPDF.DeletePage(inPDF.GetPageCount)
                     newOCRPDF.CloseDocument()
-                    PDFOut.ReleaseGdPictureImage(ImgID2)
                 End If
 
 
