@@ -94,8 +94,8 @@ Partial Public Class frmWatchFolder
 
 
     ''' <summary>
-    ''' Any exception ends this handler with a message box, leaving the controls as far as they
-    ''' had been changed.
+    ''' Any exception ends this handler with a message box and returns the button to the stopped
+    ''' state.
     ''' </summary>
     Private Sub btnStartCollection_Click(sender As Object, e As EventArgs) Handles btnStart.Click
         'Initializes the settings for the processing packages besed on the watch types selected
@@ -146,10 +146,10 @@ Partial Public Class frmWatchFolder
                 DocType = AdvTreeDocTypes.Nodes(0).Nodes(i).Text
                 If Not LoadProfileDBSettings(DocType, MiningPropsArray(i)) Then
                     popupFreemium("The document type " & DocType & " does not exist")
+                Else
+                    ' This runs only when the profile load succeeds.
+                    ProcessPropsArray(i) = LoadProcessingSettings(MiningPropsArray(i).DocumentType)
                 End If
-                ' This still runs when the profile load fails, using whatever DocumentType is
-                ' already in slot i.
-                ProcessPropsArray(i) = LoadProcessingSettings(MiningPropsArray(i).DocumentType)
             Next
             ' Hides the left panel while watching. The stop branch restores it to 270.
             scWatch.SplitterDistance = 0
@@ -176,6 +176,10 @@ Partial Public Class frmWatchFolder
             CircularProgress1.IsRunning = True
             TimerWatch.Start()
         Catch ex As Exception
+            TimerWatch.Stop()
+            btnStart.Tag = "stopped"
+            btnStart.Text = "Start"
+            cboMaxProcesses.Enabled = True
             MsgBox(ex.Message)
         End Try
     End Sub
