@@ -493,12 +493,13 @@ checkerrors:
             End If
 
             ' A busy file is checked a second time. If it is still busy, an exception is counted
-            ' and the file is not moved, but the function still returns True.
+            ' and the file is not moved, and the function returns False.
             If FileInUse(InFile) Then
                 If FileInUse(InFile) Then
                     mvarExceptionCount += 1
 
                     DBAddException(inGUID, "FileInUse", "Open File", "File is in use by another process")
+                    Return False
                 Else
                     MoveFile(InFile, outDestPath)
                 End If
