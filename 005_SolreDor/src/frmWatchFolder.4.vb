@@ -335,7 +335,7 @@ Partial Public Class frmWatchFolder
                                     End If
                                 End If
 
-                                WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex)
+                                If Not WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex) Then Continue For
                             Else
                                 rtbLogging.Text &= "   -Confidence levels Rejected to QA: " & sPageConfidence & vbCrLf
                                 Dim stmp As String = ""
@@ -366,7 +366,7 @@ Partial Public Class frmWatchFolder
                                 File.Move(workingFile, workingFile & ".completed")
                             Else
                                 rtbLogging.Text &= "  -Releasing File" & vbCrLf
-                                WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex)
+                                If Not WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex) Then Continue For
                             End If
                         End If
                     Else
@@ -377,7 +377,7 @@ Partial Public Class frmWatchFolder
                     Application.DoEvents()
                     Thread.Sleep(IRSession.SleepWait)
                     ' Only files that reach this point are marked Completed. Every Continue For
-                    ' above leaves the status to RejectFile or QAFile.
+                    ' above leaves the status to RejectFile, QAFile or WatchReleaseFile.
                     dbUpdateDocumentStatus(UniqueID, "Completed", "", 0)
 
 
