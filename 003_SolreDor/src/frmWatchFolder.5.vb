@@ -349,7 +349,7 @@ Partial Public Class frmWatchFolder
                                 End If
                                 ' For converted files, NewFilePath is the converted PDF, not the
                                 ' source.
-                                WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue)
+                                If Not WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue) Then Continue For
                             Else
                                 rtbLogging.Text &= "   -Confidence levels Rejected to QA: " & docINOCRZoneConfidence & System.Environment.NewLine
                                 Dim details1 = ""
@@ -396,7 +396,7 @@ Partial Public Class frmWatchFolder
                                 File.Move(SourceFilePath, SourceFilePath & ".completed")
                             Else
                                 rtbLogging.Text &= "  -Releasing File" & System.Environment.NewLine
-                                WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue)
+                                If Not WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue) Then Continue For
                             End If
 
 
