@@ -209,7 +209,6 @@ missingword:
                     inPDF.SwapPages(i, inPDF.GetPageCount)
                     inPDF.DeletePage(inPDF.GetPageCount)
                     pdfOCRPage.CloseDocument()
-                    pdfImage.ReleaseGdPictureImage(OpenPreOCROrig)
 
                 End If
             Next
