@@ -144,12 +144,13 @@ Partial Public Class frmWatchFolder
                 ' Resets the field list to 11 slots (0 to 10) for this profile before loading.
                 ' Both arrays are indexed in step with the profile row.
                 ReDim MiningPropsArray(l).Fields(10)
-                ' A missing document type only shows a popup. Processing settings are still loaded
-                ' for it.
+                ' A missing document type only shows a popup. Processing settings are loaded only
+                ' when the profile load succeeds.
                 If Not LoadProfileDBSettings(docType, MiningPropsArray(l)) Then
                     popupFreemium("The document type " & docType & " does not exist")
+                Else
+                    ProcessPropsArray(l) = LoadProcessingSettings(MiningPropsArray(l).DocumentType)
                 End If
-                ProcessPropsArray(l) = LoadProcessingSettings(MiningPropsArray(l).DocumentType)
             End If
 
         Next
