@@ -164,15 +164,15 @@ Partial Public Class frmWatchFolder
             ' values already there.
             ReDim MiningPropsArray(ip).Fields(10)
 
-            ' If loading fails, a popup is shown, but processing settings are still loaded for
+            ' If loading fails, a popup is shown, and processing settings are not loaded for
             ' this index.
             If LoadProfileDBSettings(cls, MiningPropsArray(ip)) = False Then
                 popupFreemium("The document type " & cls & " does not exist")
+            Else
+                ' Both arrays are indexed by the profile's row position, so each must hold at least
+                ' nProfiles entries.
+                ProcessPropsArray(ip) = LoadProcessingSettings(MiningPropsArray(ip).DocumentType)
             End If
-
-            ' Both arrays are indexed by the profile's row position, so each must hold at least
-            ' nProfiles entries.
-            ProcessPropsArray(ip) = LoadProcessingSettings(MiningPropsArray(ip).DocumentType)
         Next
 
         btnStart.Tag = "running"
