@@ -166,11 +166,13 @@ Partial Public Class frmWatchFolder
 
                     docTypeName = AdvTreeDocTypes.Nodes(0).Nodes(idx).Text
 
-                    ' A missing type only shows a popup. The loop goes on to the remaining types.
+                    ' A missing type only shows a popup, without loading processing settings. The
+                    ' loop goes on to the remaining types.
                     If LoadProfileDBSettings(docTypeName, MiningPropsArray(idx)) = False Then
                         popupFreemium("The document type " & docTypeName & " does not exist")
+                    Else
+                        ProcessPropsArray(idx) = LoadProcessingSettings(MiningPropsArray(idx).DocumentType) ' reload for every run
                     End If
-                    ProcessPropsArray(idx) = LoadProcessingSettings(MiningPropsArray(idx).DocumentType) ' reload for every run
 
 
                 Next
@@ -200,6 +202,10 @@ Partial Public Class frmWatchFolder
 
             End If
         Catch ex As Exception
+            TimerWatch.Stop()
+            btnStart.Tag = "stopped"
+            btnStart.Text = "Start"
+            cboMaxProcesses.Enabled = True
             MsgBox(ex.Message)
         End Try
 
