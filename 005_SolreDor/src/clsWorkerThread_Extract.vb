@@ -48,8 +48,8 @@ Partial Public Class clsWorkerThread
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
         Dim inImg As New GdPictureImaging
         Dim ocrPagePDF As New GdPicturePDF
+        Dim pgImageID As Integer
         Try
-            Dim pgImageID As Integer
 
             Dim inPage As Integer
             Dim outpage As Integer
@@ -63,12 +63,15 @@ Partial Public Class clsWorkerThread
                 System.Windows.Forms.Application.DoEvents()
                 inPDF.SelectPage(inPage)
                 pgImageID = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                inImg.ConvertTo1Bpp(pgImageID)
                 ' CCITT4 is bilevel, so the engine always receives a black-and-white TIFF. Each
                 ' thread's temp file is overwritten for every page.
-                inImg.SaveAsTIFF(pgImageID, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
+                Dim saveStatus As GdPictureStatus = inImg.SaveAsTIFF(pgImageID, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 inImg.ReleaseGdPictureImage(pgImageID)
+                pgImageID = 0
+                If saveStatus <> GdPictureStatus.OK Then Continue For
 
-                ' If OCR fails, the page is left as rendered and the loop moves on.
+                ' If the save or OCR fails, the page is left as rendered and the loop moves on.
                 If Me.OCRNicom(Temp_Path() & "\ocrClip" & _ThreadId & ".tif", Temp_Path() & "\ocrpage" & _ThreadId & ".pdf") Then
                     ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage" & _ThreadId & ".pdf", True)
                     inPDF.ClonePage(ocrPagePDF, 1)
@@ -86,6 +89,7 @@ Partial Public Class clsWorkerThread
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
         Finally
+            If pgImageID <> 0 Then inImg.ReleaseGdPictureImage(pgImageID)
             ocrPagePDF.CloseDocument()
             ocrPagePDF.Dispose()
             inImg.Dispose()
