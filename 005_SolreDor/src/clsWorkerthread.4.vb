@@ -24,7 +24,8 @@ Partial Public Class clsWorkerThread
 #Region "Convert to PDF/TIF"
     ''' <summary>
     ''' Renders each PDF page, cleans it and appends it to inDocItem.ImageFile as a multipage TIFF.
-    ''' Returns the page count, or 0 if the PDF cannot be opened or an exception occurs.
+    ''' Returns the page count, or 0 if the PDF cannot be opened, a page cannot be rendered or
+    ''' written, or an exception occurs.
     ''' </summary>
     Public Function ConvertPDF2TIF(ByRef oGdPDF As GdPicture14.GdPicturePDF, ByRef inDocItem As BatchItems,
                               ByVal iscolor As Boolean, ByVal Progressbar As System.Windows.Forms.ProgressBar, ByVal pagelabel As System.Windows.Forms.Label, ByRef strDocType As String,
@@ -238,6 +239,8 @@ Partial Public Class clsWorkerThread
                     Else
                         NotifyStatus("  Failed to Convert to PDF" & errorStatus.ToString)
                         oGdPDF.CloseDocument()
+                        strException = "Failed to Convert to PDF " & errorStatus.ToString
+                        Return 0
                     End If
                 Else
                     NotifyStatus("   Can't open PDF file: " & strInFile & ControlChars.NewLine & " " & oGdPDF.GetStat.ToString)
@@ -261,7 +264,8 @@ Partial Public Class clsWorkerThread
     End Function
     ''' <summary>
     ''' Cleans every page of a multipage TIFF into a new CCITT4 TIFF in the temp folder named after
-    ''' GUIID, and points inDocItem.ImageFile at it.
+    ''' GUIID, and points inDocItem.ImageFile at it. If a page fails, it returns 0 and leaves
+    ''' ImageFile as it was.
     ''' </summary>
     Public Function EnhanceTIF(ByRef inDocItem As BatchItems, iscolor As Boolean, ByRef strException As String) As Integer
 
@@ -393,6 +397,11 @@ Partial Public Class clsWorkerThread
                         outFile = ""
 
                     End If
+                    If errorStatus <> GdPicture14.GdPictureStatus.OK Or outFile = "" Then
+                        NotifyStatus("   Failed to Enhance TIF " & errorStatus.ToString)
+                        strException = "Failed to Enhance TIF " & errorStatus.ToString
+                        Return 0
+                    End If
                     inDocItem.ImageFile = outFile
 
                 Else
@@ -434,7 +443,7 @@ Partial Public Class clsWorkerThread
             If IsNothing(inOCRConfidence) Then
                 inOCRConfidence = ""
             End If
-            If inOCRConfidence.ToLower.Contains("No Regex") Then
+            If inOCRConfidence.ToLower.Contains("no regex") Then
                 Return False
             End If
             ' A trailing "|" is dropped so Split does not add an empty last field, e.g. "85|90|"
@@ -478,14 +487,14 @@ Partial Public Class clsWorkerThread
                     Next
                 End If
             End If
-            If MiningProps(_ThreadId).BarcodeMining Then
+            If MiningProps(_ThreadId).BarcodeMining And inBarConfidence <> "" Then
                 strConfArray = inBarConfidence.Split("|")
                 strTextResultsarray = inbarResults.Split("|")
                 Dim counter As Integer
-                ' At most the first three barcodes are checked. A position is checked only while
-                ' more fields follow it, so with 3 fields only positions 0 and 1 are tested.
+                ' At most the first three barcodes are checked. A position is checked only when
+                ' a field exists there, so with 3 fields positions 0 to 2 are tested.
                 For counter = 0 To 2
-                    If strConfArray.Length() > counter + 1 Then
+                    If strConfArray.Length() > counter Then
                         If strTextResultsarray(counter).Length = 0 Then
                             Return False
                         End If
