@@ -9,8 +9,9 @@ Partial Public Class clsWorkerThread
     ''' <summary>
     ''' Renders or extracts each PDF page, enhances it per this thread's document type and writes
     ''' all pages to one multi-page TIFF at ImageFile. A non-PDF source uses the item's PDFFile.
-    ''' Returns pagecount once the PDF opens. Returns 0 when no file is given, the PDF cannot be
-    ''' opened or an exception is caught, and strException then holds the exception text.
+    ''' Returns pagecount once every page is written. Returns 0 when no file is given, the PDF
+    ''' cannot be opened, a page cannot be rendered or written, or an exception is caught, and
+    ''' strException then holds the error text.
     ''' </summary>
     Public Function ConvertPDF2TIF(ByRef oGdPDF As GdPicture14.GdPicturePDF, ByRef inDocItem As BatchItems, iscolor As Boolean, Progressbar As ProgressBar, pagelabel As Label, ByRef strDocType As String, ByRef strException As String) As Integer
         Try
@@ -200,6 +201,8 @@ Partial Public Class clsWorkerThread
                     Else
                         NotifyStatus("  Failed to Convert to PDF" & status.ToString)
                         oGdPDF.CloseDocument()
+                        strException = "Failed to Convert to PDF " & status.ToString
+                        Return 0
                     End If
                 Else
                     NotifyStatus("   Can't open PDF file: " & docfile & vbCrLf & " " & oGdPDF.GetStat.ToString)
@@ -222,7 +225,8 @@ Partial Public Class clsWorkerThread
     ''' Enhances every page of a TIFF into a new CCITT4 file under the temp path, named by the
     ''' item's GUID, and points ImageFile at it. Sauvola thresholding is always applied, and the
     ''' other steps follow the document type's enhance settings. Returns the page count, or 0 when
-    ''' the file cannot be opened or an exception is caught.
+    ''' the file cannot be opened, a page fails (ImageFile is then left as it was) or an exception
+    ''' is caught.
     ''' </summary>
     Public Function EnhanceTIF(ByRef inDocItem As BatchItems, iscolor As Boolean, ByRef strException As String) As Integer
         Try
@@ -339,6 +343,11 @@ Partial Public Class clsWorkerThread
                         NotifyError("   ***Error: PDF Rendering page count " & pagesprocessed.ToString & " does not match inbound page count " & pagecount.ToString)
                         pdfpath = ""
                     End If
+                    If status <> GdPictureStatus.OK Or pdfpath = "" Then
+                        NotifyStatus("   Failed to Enhance TIF " & status.ToString)
+                        strException = "Failed to Enhance TIF " & status.ToString
+                        Return 0
+                    End If
                     inDocItem.ImageFile = pdfpath
                 Else
                     NotifyStatus("   Can't open TIF file: " & sourcefile & vbCrLf & " " & _gdPicture.GetStat.ToString)
@@ -402,13 +411,13 @@ Partial Public Class clsWorkerThread
                 End If
             End If
             'if we have bar fields - check it fully  
-            If MiningProps(_ThreadId).BarcodeMining = True Then
+            If MiningProps(_ThreadId).BarcodeMining = True And inBarConfidence <> "" Then
                 tempTokens = inBarConfidence.Split("|")
                 tempConfidence = inbarResults.Split("|")
-                ' At most the first three barcode tokens are checked, and a token only when
-                ' another follows it: with "9|8" only "9" is compared.
+                ' At most the first three barcode tokens are checked, each one that is there:
+                ' with "9|8" both are compared.
                 For tokenCounter As Integer = 0 To 2
-                    If tempTokens.Length > tokenCounter + 1 Then
+                    If tempTokens.Length > tokenCounter Then
                         ' Here the list stands for barcode results. An empty result at the same
                         ' position fails the document.
                         If tempConfidence(tokenCounter).Length = 0 Then Return False
