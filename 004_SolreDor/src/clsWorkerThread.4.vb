@@ -237,9 +237,8 @@ Partial Public Class clsWorkerThread
                             NotifyError("   ***Error: PDF Rendering page count " & imageCounter.ToString & " does not match inbound page count " & thisDoc.ToString)
                             ImageFilePath = ""
                         End If
-                        ' Both this success branch and the BailOut path return the PDF page count.
-                        ' 0 comes back only when the PDF can't be opened, an exception is caught,
-                        ' or no file was given.
+                        ' 0 comes back when the PDF can't be opened, a page fails, an exception
+                        ' is caught, or no file was given.
                         If status = GdPicture14.GdPictureStatus.OK Then
                             oGdPDF.CloseDocument()
 
@@ -253,7 +252,8 @@ Partial Public Class clsWorkerThread
 
                             oGdPDF.CloseDocument()
 
-                            GoTo BailOut
+                            strException = "Failed to Convert to PDF " & status.ToString
+                            Return 0
                         End If
                     Else
                         NotifyStatus("   Can't open PDF file: " & pdfSourceFile & vbCrLf & " " & oGdPDF.GetStat().ToString)
@@ -438,6 +438,11 @@ BailOut:
                         NotifyError("   ***Error: PDF Rendering page count " & imageCounter.ToString & " does not match inbound page count " & pageCount.ToString)
                         newImageFilePath = ""
                     End If
+                    If status <> GdPicture14.GdPictureStatus.OK Or newImageFilePath = "" Then
+                        NotifyStatus("   Failed to Enhance TIF " & status.ToString)
+                        strException = "Failed to Enhance TIF " & status.ToString
+                        Return 0
+                    End If
 
                     inDocItem.ImageFile = newImageFilePath
                 Else
@@ -534,14 +539,13 @@ BailOut:
                 End If
             End If
 
-            If MiningProps(_ThreadId).BarcodeMining Then
+            If MiningProps(_ThreadId).BarcodeMining And inBarConfidence <> "" Then
                 ConfElements = inBarConfidence.Split(CChar("|"))
                 RegexElements = (inbarResults.Split(CChar("|")))
                 ' At most the first three barcode entries are checked, and entry cnt is checked
-                ' only when at least cnt + 2 entries exist. With two entries, only the first is
-                ' checked.
+                ' when it exists. With two entries, both are checked.
                 For cnt = 0 To 2
-                    If ConfElements.Length > cnt + 1 Then
+                    If ConfElements.Length > cnt Then
                         If RegexElements(cnt).Length = 0 Then
                             Return False
                         End If
