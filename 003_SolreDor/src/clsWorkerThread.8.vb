@@ -35,11 +35,11 @@ Partial Public Class clsWorkerThread
 
         Dim imgx As New GdPictureImaging
         Dim pdfx As New GdPicturePDF
+        Dim imgID As Integer
         Try
 
 
 
-            Dim imgID As Integer
             Dim pgcnt As Integer
             pgcnt = inPDF.GetPageCount()
             WriteThreadLog("OCRPDF:", 3)
@@ -52,9 +52,12 @@ Partial Public Class clsWorkerThread
                 ' The page is rendered to an image and saved at RenderDPI; the recognized page is
                 ' rebuilt from that image, so this DPI sets its resolution.
                 imgID = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
-                imgx.SaveAsTIFF(imgID, ModCCP.Temp_Path & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
+                imgx.ConvertTo1Bpp(imgID)
+                Dim saveStatus As GdPictureStatus = imgx.SaveAsTIFF(imgID, ModCCP.Temp_Path & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 imgx.ReleaseGdPictureImage(imgID)
-                ' A page whose recognition fails keeps its original content.
+                imgID = 0
+                ' A page whose save or recognition fails keeps its original content.
+                If saveStatus <> GdPictureStatus.OK Then Continue For
                 If OCRNicom(Temp_Path & "\ocrClip" & _ThreadId & ".tif", ModCCP.Temp_Path & "\ocrpage" & _ThreadId & ".pdf") = True Then
                     pdfx.LoadFromFile(Temp_Path & "\ocrpage" & _ThreadId & ".pdf", True)
                     ' ClonePage appends the recognized page at the end; swapping it into cPage and
@@ -75,6 +78,7 @@ Partial Public Class clsWorkerThread
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
         Finally
+            If imgID <> 0 Then imgx.ReleaseGdPictureImage(imgID)
             pdfx.CloseDocument()
             pdfx.Dispose()
             imgx.Dispose()
