@@ -383,8 +383,8 @@ Partial Public Class clsWorkerThread
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
         Dim imgOCR As GdPictureImaging = New GdPictureImaging
         Dim ocrPagePDF As GdPicturePDF = New GdPicturePDF
+        Dim OCRResult As Integer
         Try
-            Dim OCRResult As Integer
             Dim TotalPages As Integer = inPDF.GetPageCount
 
             WriteThreadLog("OCRPDF:", 3)
@@ -393,12 +393,15 @@ Partial Public Class clsWorkerThread
                 Application.DoEvents()
                 inPDF.SelectPage(c)
                 OCRResult = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
+                imgOCR.ConvertTo1Bpp(OCRResult)
 
                 ' The page is rendered at the session DPI and saved as a CCITT4 bilevel TIFF for
                 ' the OCR engine. Each thread's temp file names are reused for every page.
-                imgOCR.SaveAsTIFF(OCRResult, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
+                Dim saveStatus As GdPictureStatus = imgOCR.SaveAsTIFF(OCRResult, Temp_Path() & "\ocrClip" & _ThreadId & ".tif", TiffCompression.TiffCompressionCCITT4)
                 imgOCR.ReleaseGdPictureImage(OCRResult)
-                ' A page whose OCR fails keeps its original content.
+                OCRResult = 0
+                ' A page whose save or OCR fails keeps its original content.
+                If saveStatus <> GdPictureStatus.OK Then Continue For
                 If OCRNicom(Temp_Path() & "\ocrClip" & _ThreadId & ".tif", Temp_Path() & "\ocrpage" & _ThreadId & ".pdf") Then
                     ocrPagePDF.LoadFromFile(Temp_Path() & "\ocrpage" & _ThreadId & ".pdf", True)
                     ' The OCR'd page is appended, swapped into position c, and the last page (now
@@ -416,6 +419,7 @@ Partial Public Class clsWorkerThread
             NotifyError("   OCRPDF:" & ex.Message)
             Return False
         Finally
+            If OCRResult <> 0 Then imgOCR.ReleaseGdPictureImage(OCRResult)
             ocrPagePDF.CloseDocument()
             ocrPagePDF.Dispose()
             imgOCR.Dispose()
