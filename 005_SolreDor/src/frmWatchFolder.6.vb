@@ -176,11 +176,11 @@ Partial Public Class frmWatchFolder
     ''' on any exception, possibly after some pages were already replaced.
     ''' </summary>
     Private Function OCRPDF(ByRef inPDF As GdPicturePDF) As Boolean
+        Dim PDFOut As New GdPictureImaging
+        Dim newOCRPDF As New GdPicturePDF
         Try
             Dim ImgID2 As Integer
             Dim intNumPages As Integer
-            Dim PDFOut As New GdPictureImaging
-            Dim newOCRPDF As New GdPicturePDF
             intNumPages = inPDF.GetPageCount
             For intCurrentZone As Integer = 1 To intNumPages
                 ' DoEvents keeps the form responsive during long per-page OCR. Click handlers can
@@ -190,8 +190,10 @@ Partial Public Class frmWatchFolder
                 inPDF.SelectPage(intCurrentZone)
 
                 ImgID2 = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
-                PDFOut.SaveAsTIFF(ImgID2, Temp_Path() & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
+                PDFOut.ConvertTo1Bpp(ImgID2)
+                Dim saveStatus As GdPictureStatus = PDFOut.SaveAsTIFF(ImgID2, Temp_Path() & "\ocrClip.tif", TiffCompression.TiffCompressionCCITT4)
                 PDFOut.ReleaseGdPictureImage(ImgID2)
+                If saveStatus <> GdPictureStatus.OK Then Continue For
 
                 IRServices.OCRThickenCharacters = False
                 IRServices.OCRRemUnderlines = False
@@ -217,6 +219,10 @@ Partial Public Class frmWatchFolder
 
         Catch ex As Exception
             Return False
+        Finally
+            newOCRPDF.CloseDocument()
+            newOCRPDF.Dispose()
+            PDFOut.Dispose()
         End Try
     End Function
 
