@@ -183,10 +183,10 @@ missingword:
     ''' page whose OCR fails keeps its original content, and the function still returns True.
     ''' </summary>
     Private Function OCRPDF(ByRef inPDF As GdPicture14.GdPicturePDF) As Boolean
+        Dim pdfImage As New GdPicture14.GdPictureImaging
+        Dim pdfOCRPage As New GdPicture14.GdPicturePDF
         Try
             Dim OpenPreOCROrig As Integer
-            Dim pdfImage As New GdPicture14.GdPictureImaging
-            Dim pdfOCRPage As New GdPicture14.GdPicturePDF
             Dim iPGcnt = inPDF.GetPageCount
 
             For i As Integer = 1 To iPGcnt
@@ -194,10 +194,12 @@ missingword:
                 Application.DoEvents()
                 inPDF.SelectPage(i)
                 OpenPreOCROrig = inPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
-                ' The page is rendered at IRSession.RenderDPI and saved as CCITT4, a bilevel TIFF
-                ' compression. The same temp file names are overwritten for every page.
-                pdfImage.SaveAsTIFF(OpenPreOCROrig, Temp_Path() & "\ocrClip.tif", GdPicture14.TiffCompression.TiffCompressionCCITT4)
+                pdfImage.ConvertTo1Bpp(OpenPreOCROrig)
+                ' The page is rendered at IRSession.RenderDPI, made one-bit and saved as CCITT4, a
+                ' bilevel TIFF compression. The same temp file names are overwritten for every page.
+                Dim saveStatus As GdPicture14.GdPictureStatus = pdfImage.SaveAsTIFF(OpenPreOCROrig, Temp_Path() & "\ocrClip.tif", GdPicture14.TiffCompression.TiffCompressionCCITT4)
                 pdfImage.ReleaseGdPictureImage(OpenPreOCROrig)
+                If saveStatus <> GdPicture14.GdPictureStatus.OK Then Continue For
                 IRServices.OCRThickenCharacters = False
                 IRServices.OCRRemUnderlines = False
                 IRServices.OCRRemoveGridLines = True
@@ -215,6 +217,10 @@ missingword:
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            pdfOCRPage.CloseDocument()
+            pdfOCRPage.Dispose()
+            pdfImage.Dispose()
         End Try
 
     End Function
