@@ -199,6 +199,22 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub WorkerReportsAPdfItCouldNotWriteAsTif()
+        Dim root As String = NewFolder()
+        Dim png As String = Path.Combine(root, "page.png"), pdf As String = Path.Combine(root, "page.pdf")
+        MakePage(png, "", "Page one")
+        IRSession.RenderDPI = 200
+        Dim worker As New clsWorkerThread(1)
+        Dim pages As Integer
+        Assert.True(worker.ConvertImage2PDF(png, pdf, pages))
+        ' the PDF reads, but its TIFF cannot be written where there is no folder
+        Dim item As New clsWorkerThread.BatchItems With {.sourcefile = pdf, .ImageFile = Path.Combine(root, "no such folder", "page.tif")}
+        Dim docType As String = "", err As String = ""
+        Assert.Equal(0, worker.ConvertPDF2TIF(New GdPicture14.GdPicturePDF, item, False, Nothing, Nothing, docType, err))
+        Assert.NotEqual("", err)
+    End Sub
+
+    <Fact>
     Public Sub WorkerReadsTheTextOfAZoneAndNamesTheReleasedFileAfterIt()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
