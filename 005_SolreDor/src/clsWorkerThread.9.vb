@@ -121,15 +121,15 @@ Partial Public Class clsWorkerThread
                             ' the first text stays.
                             If attempt2Level > attempt1Level Then
                                 ocrResults(x) = tessOCR
+                                attempt1Level = attempt2Level
                             End If
                         End If
-                        ' The stored level is always the first attempt's, even when the rotated
-                        ' re-read replaced the text.
+                        ' The stored level is that of the read whose text was kept.
                         intOCRLevel(x) = attempt1Level
                     End If
                     If inFields(x).zoneLocation.Length > 3 Then
                         If inFields(x).RegexRule <> "" Then
-                            threadPages(x).OCRText = ocrResults(x)
+                            threadPages(selPage).OCRText = ocrResults(x)
                             ocrResults(x) = GetRegexExpression(inFields(x).RegexRule, ocrResults(x))
                             ocrResults(x) = CleanupResults(ocrResults(x), DocTypePropsArray(ThreadId).SplitIfContains,
                                                 DocTypePropsArray(ThreadId).SplitOnCOntainingString) 'Remove any extraneous spaces after regex
