@@ -273,6 +273,7 @@ Partial Public Class clsWorkerThread
                         tessOCR = StartOCR(GD2(selFields), selFields, attempt2Level, attempt2Angle, inFields(selFields).ocrChars)
                         If attempt2Level > attempt1Level Then
                             ocrResults(selFields) = tessOCR
+                            attempt1Level = attempt2Level
                         End If
                     End If
                     intOCRLevel(selFields) = attempt1Level
