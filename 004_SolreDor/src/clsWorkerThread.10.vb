@@ -143,11 +143,11 @@ Partial Public Class clsWorkerThread
                             If angleOCRLength > pageOCRLength Then
                                 'Set OCR from the rotated text
                                 OCRResult(x) = angleText
+                                pageOCRLength = angleOCRLength
                             End If
                         End If
 
-                        ' The stored value is always the unrotated pass's length, even when the
-                        ' rotated text was kept.
+                        ' The stored value is that of the pass whose text was kept.
                         tempOCRLength(x) = pageOCRLength
                     End If
 
@@ -365,6 +365,7 @@ Partial Public Class clsWorkerThread
                         If angleOCRLength > pageOCRLength Then
                             'Set OCR from the rotated text
                             OCRResult(x) = angleText
+                            pageOCRLength = angleOCRLength
                         End If
                     End If
 
