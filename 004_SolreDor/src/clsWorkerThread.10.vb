@@ -156,7 +156,7 @@ Partial Public Class clsWorkerThread
                     If inFields(x).zoneLocation.Length > 3 Then
                         If Not (inFields(x).RegexRule = "") Then
                             'Apply Page Specific Regex Rule to the Text Result
-                            threadPages(x).OCRText = OCRResult(x)
+                            threadPages(1).OCRText = OCRResult(x)
                             OCRResult(x) = GetRegexExpression(inFields(x).RegexRule, OCRResult(x))
                             OCRResult(x) = CleanupResults(OCRResult(x), DocTypePropsArray(ThreadId).SplitIfContains, DocTypePropsArray(ThreadId).SplitOnCOntainingString)
                         Else
