@@ -259,6 +259,27 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub LanmeRixZoneOfTwoWordsIsReleasedAtTheConfidenceOfItsWords()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA CROSSING")
+        OCRSettings.OCRMode = "lanmerix"
+        UseMariaDBAudit()
+        Dim mining As New MiningDef With {.DocumentType = "Letters", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "", .TextMining = True, .QAConfidence = 60}
+        ReDim mining.Fields(10)
+        mining.Fields(1).Name = "Words"
+        mining.Fields(1).zoneLocation = "OCR:80:395:1200:80"
+        Try
+            ' the zone's text has a space: its quality is the average over its two words, not half of it
+            RunBatch(inFolder, mining, LoadProcessingSettings("none"))
+        Finally
+            OCRSettings.OCRMode = "tesseract"
+        End Try
+        Assert.True(File.Exists(Path.Combine(mining.DestinationFolder, "letter.pdf")))
+    End Sub
+
+    <Fact>
     Public Sub PlainFileWhoseReleaseFailsKeepsItsSource()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
