@@ -117,13 +117,14 @@ Public Class frmEmail
 
             strAttachments.Append("MailTo:" & sendto)
             strAttachments.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
+            If strCC <> "" Then strAttachments.Append("&cc=" & Uri.EscapeDataString(strCC))
             ' Add the body of the email
-            strAttachments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: %0d%0a%0d%0a")
+            strAttachments.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " & Uri.EscapeDataString(SendFile) & "%0d%0a%0d%0a")
 
             strAttachments.Append("&attachment=" & SendFile)
 
             ' The mailto URI is handed to the shell's default mail handler. True means only that
-            ' the handler started; the CC text is not put in the URI.
+            ' the handler started.
             System.Diagnostics.Process.Start(strAttachments.ToString)
             Return True
 
@@ -191,7 +192,7 @@ Public Class frmEmail
         Try
             Using mail As New MailMessage()
             Dim SmtpServer As New SmtpClient("smtp.gmail.com")
-            mail.From = New MailAddress(txtemailTo.Text)
+            mail.From = New MailAddress("composer.mailer@mail.example")
             mail.To.Add(txtemailTo.Text)
             mail.Subject = txtemailSubject.Text
             mail.Body = txtEmailBOdy.Text
