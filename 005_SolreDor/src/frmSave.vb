@@ -63,6 +63,11 @@ Public Class frmSave
                 Exit Sub
             End If
         End If
+        If (chkDisableCopy.Checked Or chkDisablePrint.Checked Or chkDisableModify.Checked) AndAlso txtUser1.Text <> txtUser2.Text Then
+            MsgBox("The confirmation user password does not match.")
+            Me.DialogResult = DialogResult.None
+            Exit Sub
+        End If
         ' Values are written only after validation passes; a cancelled dialog leaves PDFSettings
         ' unchanged.
         PDFSettings.PDFDisallowCutCopy = chkDisableCopy.Checked
