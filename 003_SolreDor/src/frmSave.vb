@@ -54,8 +54,8 @@ Public Class frmSave
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
 
-        ' A save is refused only when encryption is on and the owner password is empty or differs
-        ' from its confirmation.
+        ' A save is refused when encryption is on and the owner password is empty or differs
+        ' from its confirmation, or when a restriction is on and the user password differs from its.
         If chkEncrypt.Checked Then
             If txtOwner1.Text.Length = 0 Then
                 MsgBox("Please enter a password")
@@ -71,6 +71,11 @@ Public Class frmSave
                 Exit Sub
 
             End If
+        End If
+        If (chkDisableCopy.Checked Or chkDisablePrint.Checked Or chkDisableModify.Checked) AndAlso txtUser1.Text <> txtUser2.Text Then
+            MsgBox("The confirmation user password does not match.")
+            Me.DialogResult = System.Windows.Forms.DialogResult.None
+            Exit Sub
         End If
 
         PDFSettings.PDFDisallowCutCopy = chkDisableCopy.Checked
