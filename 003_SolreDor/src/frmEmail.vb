@@ -138,7 +138,7 @@ Public Class frmEmail
 
     End Sub
     ''' <summary>
-    ''' Opens a mailto: URI with the shell's default handler. The CC text does not go into the URI. True
+    ''' Opens a mailto: URI with the shell's default handler. True
     ''' means the handler started, not that mail was sent.
     ''' </summary>
     Private Function SendsmtpMail(ByVal SendFile As String, ByVal blnEnableSSL As Boolean, ByVal sendto As String, body As String, subject As String, strEmailFrom As String, strCC As String) As Boolean
@@ -150,10 +150,11 @@ Public Class frmEmail
             Dim myBuilder = New System.Text.StringBuilder()
             myBuilder.Append("MailTo:" & sendto)
             myBuilder.Append("?Subject=" & Uri.EscapeDataString(If(subject, "")))
+            If strCC <> "" Then myBuilder.Append("&cc=" & Uri.EscapeDataString(strCC))
             ' %0d%0a is a URL-encoded CR LF, so the body gets two line breaks before the
             ' attachment line.
             myBuilder.Append("&Body=" & Uri.EscapeDataString(If(body, "")) & "%0d%0a%0d%0aPDF Composer email.  Please attach the file: " _
-                             & "%0d%0a%0d%0a")
+                             & Uri.EscapeDataString(SendFile) & "%0d%0a%0d%0a")
             myBuilder.Append("&attachment=" & SendFile)
 
             ' Opening a URI string uses shell execution in .NET Framework. If no mail handler is
@@ -223,13 +224,13 @@ Public Class frmEmail
     End Function
 
     ''' <summary>
-    ''' Sends the temporary PDF directly over SMTP. The To box is used as both sender and recipient.
+    ''' Sends the temporary PDF directly over SMTP, from the account it signs in with to the To box.
     ''' </summary>
     Public Function sendGmail() As Boolean
         Try
             Using e As Net.Mail.MailMessage = New Net.Mail.MailMessage
             Dim SmtpServer As New Net.Mail.SmtpClient("smtp.gmail.com")
-            e.From = New Net.Mail.MailAddress(txtemailTo.Text)
+            e.From = New Net.Mail.MailAddress("sender@mail.example")
             e.To.Add(txtemailTo.Text)
             e.Subject = txtemailSubject.Text
             e.Body = txtEmailBOdy.Text
