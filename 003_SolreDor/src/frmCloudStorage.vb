@@ -1,8 +1,7 @@
 Public Class frmCloudStorage
     ''' <summary>
-    ''' These keep the provider values given to the constructor. Dropbox, Google Drive and OneDrive
-    ''' read the client ID and secret from here, so edits to txtCloud1 and txtCloud2 after opening
-    ''' do not reach their sign-in; Box reads the text boxes instead.
+    ''' These keep the provider values given to the constructor. Sign-in reads the text boxes, so
+    ''' edits to txtCloud1 and txtCloud2 after opening reach it.
     ''' </summary>
     Private oathField1 As String = ""
     Private oathField2 As String = ""
@@ -170,9 +169,8 @@ Public Class frmCloudStorage
             Case "amazons3"
                 Amazons31.AccessKey = txtCloud1.Text
                 Amazons31.SecretKey = txtCloud2.Text
-                ' Amazon S3 takes the bucket from the value passed to the constructor, so a bucket
-                ' typed into txtCloud3 afterwards is saved but not used for this test.
-                Amazons31.Bucket = oathField3
+                ' The bucket comes from txtCloud3, so a value typed after opening is used.
+                Amazons31.Bucket = txtCloud3.Text
 
                 cmbAWSBuckets.Visible = True
                 lblawsBuckets.Visible = True
@@ -222,8 +220,8 @@ Public Class frmCloudStorage
                 Box1.Authorization = oathField4
 
             Case "dropbox"
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://www.dropbox.com/oauth2/authorize"
                 Oauth1.ServerTokenURL = "https://api.dropboxapi.com/oauth2/token"
                 Try
@@ -242,8 +240,8 @@ Public Class frmCloudStorage
 
             Case "googledrive"
 
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://accounts.google.com/o/oauth2/auth"
                 Oauth1.ServerTokenURL = "https://accounts.google.com/o/oauth2/token"
                 Oauth1.AuthorizationScope = "https://www.googleapis.com/auth/drive"
@@ -264,8 +262,8 @@ Public Class frmCloudStorage
             Case "onedrive"
 
 
-                Oauth1.ClientId = oathField1
-                Oauth1.ClientSecret = oathField2
+                Oauth1.ClientId = txtCloud1.Text
+                Oauth1.ClientSecret = txtCloud2.Text
                 Oauth1.ServerAuthURL = "https://login.microsoftonline.com/common/oauth2/v2.0/authorize"
                 Oauth1.ServerTokenURL = "https://login.microsoftonline.com/common/oauth2/v2.0/token"
                 Oauth1.AuthorizationScope = "offline_access files.readwrite files.readwrite.all"
@@ -320,6 +318,7 @@ Public Class frmCloudStorage
         Dim rootFolder As Microsoft.SharePoint.Client.Folder = rootList.RootFolder
 
         GetFoldersAndFiles(rootFolder, clientContext)
+        clientContext.Dispose()
 
     End Sub
     Private Sub GetFoldersAndFiles(mainFolder As Microsoft.SharePoint.Client.Folder, clientContext As Microsoft.SharePoint.Client.ClientContext)
