@@ -351,6 +351,7 @@ Partial Public Class frmMain
             combIndexProfile.Text = inProps.WorkflowName
 
         Catch ex As Exception
+            MsgBox("Load Document Type Error:" & ex.Message, MsgBoxStyle.Exclamation)
         End Try
 
     End Sub
