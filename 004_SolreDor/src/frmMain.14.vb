@@ -237,8 +237,8 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Copies a document type's settings into the editor. Any exception ends the method quietly,
-    ''' leaving the controls that were not yet reached with their earlier values.
+    ''' Copies a document type's settings into the editor. Any exception ends the method with a
+    ''' message, leaving the controls that were not yet reached with their earlier values.
     ''' </summary>
     Private Sub LoadDocTypeUI(ByVal inProps As MiningDef)
 
@@ -390,6 +390,7 @@ Partial Public Class frmMain
             End If
 
         Catch ex As Exception
+            MsgBox("Load Document Type Error:" & ex.Message, MsgBoxStyle.Exclamation)
             Return
         End Try
     End Sub
