@@ -142,6 +142,25 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>In the PDF save options, a user password that differs from its confirmation is not stored: the dialog stays open.</summary>
+    <Fact>
+    Public Sub AUserPasswordUnlikeItsConfirmationIsNotSavedInTheSaveOptions()
+        OnSta(Sub()
+                  PDFSettings.PDFUserPassword = ""
+                  Using dlg As New frmSave
+                      dlg.Show()
+                      dlg.chkDisablePrint.Checked = True
+                      dlg.txtOwner1.Text = "owner"
+                      dlg.txtOwner2.Text = "owner"
+                      dlg.txtUser1.Text = "reader"
+                      dlg.txtUser2.Text = "raeder"
+                      dlg.btnSave.PerformClick()
+                      Assert.Equal("", PDFSettings.PDFUserPassword)
+                      Assert.True(dlg.Visible)
+                  End Using
+              End Sub)
+    End Sub
+
     ''' <summary>Documents held in Releasing go back to QC.</summary>
     <Fact>
     Public Sub ClearReleasesReturnsReleasingDocumentsToQC()
