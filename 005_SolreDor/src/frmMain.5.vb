@@ -582,7 +582,7 @@ Partial Public Class frmMain
                 fEmail.ShowDialog()
             End Using
         Catch ex As Exception
-
+            MsgBox("SendEmail:" & ex.Message)
         End Try
     End Sub
 
