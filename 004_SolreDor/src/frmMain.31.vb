@@ -428,7 +428,7 @@ Partial Public Class frmMain
                 emailForm.ShowDialog()
             End Using
         Catch ex As Exception
-
+            MsgBox("SendEmail:" & ex.Message)
         End Try
     End Sub
 
