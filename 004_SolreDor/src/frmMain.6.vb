@@ -542,7 +542,7 @@ Partial Public Class frmMain
             End Using
 
         Catch ex As Exception
-
+            MsgBox("SendEmail:" & ex.Message)
         End Try
     End Sub
     Private Sub btnSaveClick(sender As Object, e As EventArgs) Handles btnSave.Click
