@@ -684,7 +684,7 @@ Partial Public Class frmMain
             '
 
         Catch ex As Exception
-            'don't report error for now
+            MsgBox("SendEmail:" & ex.Message)
         End Try
     End Sub
 
