@@ -616,14 +616,16 @@ Partial Public Class frmMain
 
 
     ''' <summary>
-    ''' This runs on uncheck as well as check. Writing these boxes fires their TextChanged handlers,
+    ''' The boxes are filled only when this radio becomes checked. Writing these boxes fires their TextChanged handlers,
     ''' which copy server, user, password and port into IRSession.
     ''' </summary>
     Private Sub radioSendGrid_CheckedChanged(sender As Object, e As EventArgs) Handles radioSendGrid.CheckedChanged
-        txtEmailUser.Text = "YOUR_SENDGRID_USER"
-        txtEmailPassword.Text = "YOUR_SENDGRID_PASSWORD"
-        txtPort.Text = "587"
-        txtEmailServer.Text = "smtp.sendgrid.com"
+        If radioSendGrid.Checked Then
+            txtEmailUser.Text = "YOUR_SENDGRID_USER"
+            txtEmailPassword.Text = "YOUR_SENDGRID_PASSWORD"
+            txtPort.Text = "587"
+            txtEmailServer.Text = "smtp.sendgrid.com"
+        End If
 
     End Sub
 
