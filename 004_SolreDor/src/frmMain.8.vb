@@ -452,11 +452,13 @@ Partial Public Class frmMain
 
     Private Sub radioSendGrid_CheckedChanged(sender As Object, e As EventArgs) Handles radioSendGrid.CheckedChanged
         ' Each assignment raises its TextChanged handler, which copies the value into IRSession.
-        ' The handler also runs when the button is unchecked, which rewrites these fields again.
-        txtEmailUser.Text = "<SENDGRID_USER>"
-        txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
-        txtPort.Text = "587"
-        txtEmailServer.Text = "smtp.sendgrid.com"
+        ' The fields are written only when the button becomes checked.
+        If radioSendGrid.Checked Then
+            txtEmailUser.Text = "<SENDGRID_USER>"
+            txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
+            txtPort.Text = "587"
+            txtEmailServer.Text = "smtp.sendgrid.com"
+        End If
     End Sub
 
     Private Sub radioOthers_CheckedChanged(sender As Object, e As EventArgs) Handles radioOthers.CheckedChanged
