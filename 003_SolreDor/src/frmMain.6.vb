@@ -508,12 +508,14 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub radioSendGrid_CheckedChanged(sender As Object, e As EventArgs) Handles radioSendGrid.CheckedChanged
-        ' This runs on both check and uncheck. Each assignment also raises that box's TextChanged
+        ' This fills the boxes only on check. Each assignment also raises that box's TextChanged
         ' handler, so IRSession's server, user, password and port (587) are overwritten too.
-        txtEmailUser.Text = "<SENDGRID_USERNAME>"
-        txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
-        txtPort.Text = "587"
-        txtEmailServer.Text = "smtp.sendgrid.com"
+        If radioSendGrid.Checked Then
+            txtEmailUser.Text = "<SENDGRID_USERNAME>"
+            txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
+            txtPort.Text = "587"
+            txtEmailServer.Text = "smtp.sendgrid.com"
+        End If
     End Sub
 
     Private Sub radioOthers_CheckedChanged(sender As Object, e As EventArgs) Handles radioOthers.CheckedChanged
