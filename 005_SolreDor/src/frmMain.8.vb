@@ -227,11 +227,11 @@ Partial Public Class frmMain
             CollapseMenuPanel()
             DisableAnimations()
             ' The tab is switched before the tree is filled, so a failure in the fill leaves the
-            ' auditor tab shown but empty, with the exception discarded.
+            ' auditor tab shown but empty, with the exception shown in a message box.
             FillNOdeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -343,7 +343,7 @@ Partial Public Class frmMain
 
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub
@@ -726,12 +726,12 @@ Partial Public Class frmMain
 
 
             ' The manual is expected beside the executable. A missing file or viewer error is
-            ' discarded without notice.
+            ' shown in a message box.
             Process.Start(Application.StartupPath & "\EldaDorBatch9Manual.pdf")
 
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
