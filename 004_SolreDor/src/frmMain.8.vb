@@ -845,7 +845,8 @@ Partial Public Class frmMain
     Private Sub TabPrivacyAnalysis_Click(sender As Object, e As EventArgs) Handles TabPrivacyAnalysis.Click
         Try
             ' The auditor tab is selected and the menu collapsed before the tree fills. The search
-            ' text and the date input filter the infractions shown, and any failure is discarded.
+            ' text and the date input filter the infractions shown, and any failure is shown in a
+            ' message box.
             tabMain.SelectedTab = tabItemAuditor
 
             CollapseMenuPanel()
@@ -854,7 +855,7 @@ Partial Public Class frmMain
                                            DateInputAuditor.Value)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
