@@ -429,9 +429,10 @@ Partial Public Class frmMain
 
     Private Sub BTNUsersManual_Click(sender As Object, e As EventArgs) Handles btnUsersManual.Click
         Try
-            ' The manual is expected next to the executable. If it is missing, nothing happens.
+            ' The manual is expected next to the executable. If it is missing, the error is shown.
             System.Diagnostics.Process.Start(Application.StartupPath & "\EldaDorComposerManual.pdf")
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
 
     End Sub
