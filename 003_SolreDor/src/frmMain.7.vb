@@ -229,7 +229,7 @@ Partial Public Class frmMain
             FillNOdeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -312,7 +312,7 @@ Partial Public Class frmMain
 
             tabMain.SelectedTab = TabSettingsRight
             ' Nodes(0) is taken as the root of the doc type list. If it is missing, the exception
-            ' is swallowed and the IO settings page is not selected. The first doc type is picked
+            ' is shown and the IO settings page is not selected. The first doc type is picked
             ' only when nothing is selected, so an earlier choice is kept.
             If AdvTreeDocTypes.Nodes(0).Nodes.Count > 0 Then
                 enableDocTypeEditing(True)
@@ -321,7 +321,7 @@ Partial Public Class frmMain
             End If
             TabControlSettings.SelectedTab = tabSettingsIO
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -653,10 +653,10 @@ Partial Public Class frmMain
     Private Sub BTNUsersManual_Click(sender As Object, e As EventArgs) Handles btnUsersManual.Click
         Try
             ' The manual is looked up in the startup folder. If it is missing or cannot be opened,
-            ' nothing is shown.
+            ' the error is shown.
             Process.Start(Application.StartupPath & "\EldaDorBatch9Manual.pdf")
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
