@@ -347,7 +347,7 @@ Partial Public Class frmMain
                                         If fieldName <> "" Then
                                             cboLookup.Items.Add(fieldName)
                                             If fieldName = myStartValue Then
-                                                cboLookup.SelectedIndex = sixCount
+                                                cboLookup.SelectedIndex = cboLookup.Items.Count - 1
                                             End If
                                         End If
                                     Next
@@ -605,11 +605,11 @@ Partial Public Class frmMain
 
                             Dim iPosition As Integer
 
-                            ' The allowed-character list comes from the first editable control
-                            ' whose text equals myTextControl's text. When none matches, LimitList
+                            ' The allowed-character list comes from the editable control that is
+                            ' myTextControl. When none matches, LimitList
                             ' stays empty and iPosition ends at EditableCount + 1.
                             For iPosition = 1 To EditableCount
-                                If EditableControls(iPosition).Text = myTextControl.Text Then
+                                If EditableControls(iPosition) Is myTextControl Then
                                     LimitList = OCRAllowedChars(iPosition)
                                     Exit For
                                 End If
@@ -649,6 +649,7 @@ Partial Public Class frmMain
                                 ocr1 = IRServices.OCRNicomClipboard(tempFile, conf2, ocr3)
                                 ocr1 = PrepareOCRString(ocr1)
                             Else
+                                _gdPictureImaging.SaveAsTIFF(imageindex, tempFile, GdPicture14.TiffCompression.TiffCompressionCCITT4)
                                 ocr1 = ""
                                 conf2 = 0
                             End If
@@ -656,6 +657,7 @@ Partial Public Class frmMain
                             _gdPictureImaging.ReleaseGdPictureImage(imageindex)
                             IRServices.GDSetOCRROI(0, 0, 0, 0)
                             ocr2 = IRServices.GDOcrClipboard(tempFile, 0, conf, MatchLocation, LimitList)
+                            ocr2 = PrepareOCRString(ocr2)
 
 
                             ' The higher confidence wins, and a tie keeps the first engine's text.
@@ -666,7 +668,6 @@ Partial Public Class frmMain
                                 conf2 = conf
                                 ocr1 = ocr2
                             End If
-                            ocr2 = PrepareOCRString(ocr2)
                             GdViewerIndexing.ClearRect()
                             If EditableRegexValues(iPosition) <> "" Then 'need to run the regex 
                                 myRegEx = EditableRegexValues(iPosition)
