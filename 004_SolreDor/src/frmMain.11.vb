@@ -638,12 +638,11 @@ Partial Public Class frmMain
                         'determine if allowed characters are needed for the OCR
                         tAllowedChars = ""
 
-                        ' The mask comes from the first editable control whose text equals the
-                        ' current text, so two fields holding the same text both get the first
-                        ' one's mask.
+                        ' The mask comes from the editable control that is myTextControl, the box
+                        ' the text goes into.
                         For nloop = 1 To EditableCount
                             'data control clicked on.
-                            If EditableControls(nloop).Text = myTextControl.Text Then
+                            If EditableControls(nloop) Is myTextControl Then
                                 tAllowedChars = OCRAllowedChars(nloop)
                                 Exit For
                             End If
