@@ -658,7 +658,7 @@ Partial Public Class frmMain
                         Dim textallowed As String
                         textallowed = ""
                         For ik = 1 To EditableCount
-                            If EditableControls(ik).Text = myTextControl.Text Then
+                            If EditableControls(ik) Is myTextControl Then
                                 strocrChars = OCRAllowedChars(ik)
                                 Exit For
                             End If
@@ -711,6 +711,7 @@ Partial Public Class frmMain
                             strgoogleocr = IRServices.OCRNicomClipboard(tempTiffFile, maxConfidenceUSE, pathTemp)
                             strgoogleocr = PrepareOCRString(strgoogleocr)
                         Else
+                            currentStatus = _gdPictureImaging.SaveAsTIFF(ClonedID, tempTiffFile, GdPicture14.TiffCompression.TiffCompressionCCITT4)
                             strgoogleocr = ""
                             maxConfidenceUSE = 0
                         End If
@@ -719,7 +720,7 @@ Partial Public Class frmMain
                         IRServices.GDSetOCRROI(0, 0, 0, 0)
                         strgdocr = IRServices.GDOcrClipboard(tempTiffFile, 0, MaxConfidenceGD1, maxConfidenceGOOGLE, strocrChars)
 
-                        strgdpictureocr = strgdocr
+                        strgdpictureocr = PrepareOCRString(strgdocr)
 
                         ' The higher-confidence engine wins, and a tie keeps the first engine. For
                         ' example, 72 against 85 keeps the GdPicture text at 85, which then shows
@@ -728,7 +729,6 @@ Partial Public Class frmMain
                             maxConfidenceUSE = MaxConfidenceGD1
                             strgoogleocr = strgdpictureocr
                         End If
-                        strgdpictureocr = PrepareOCRString(strgdpictureocr)
                         GdViewerIndexing.ClearRect()
                         Dim SearchPattern As String
                         If EditableRegexValues(ik) <> "" Then
