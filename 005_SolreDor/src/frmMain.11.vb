@@ -101,7 +101,7 @@ Partial Public Class frmMain
         objStreamWriter.WriteLine("<?xml version=""1.0"" ?>")
         objStreamWriter.WriteLine("<Index>")
         Dim Index As Integer = 0
-        For i = 1 To Math.Min(myCount, arrIndexNames.Length) - 1
+        For i = 0 To Math.Min(myCount, arrIndexNames.Length) - 1
           ' Elements are numbered by entries actually written (index1, index2, ...), not by
           ' position in the value list.
           strXML = "<index" & Index + 1
