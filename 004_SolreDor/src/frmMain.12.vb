@@ -133,7 +133,7 @@ Partial Public Class frmMain
                 lngindex = 0
                 Dim strKeyData As String
 
-                For lineindex As Integer = 1 To Math.Min(NumElements, SplitHeaders.Length) - 1
+                For lineindex As Integer = 0 To Math.Min(NumElements, SplitHeaders.Length) - 1
 
                     ' Element numbers count only written entries, giving <index1
                     ' name="...">value</index1>, <index2 ...> and so on.
