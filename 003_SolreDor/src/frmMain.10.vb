@@ -108,9 +108,9 @@ Partial Public Class frmMain
                 xmlOut.WriteLine("<?xml version=""1.0"" ?>")
                 xmlOut.WriteLine("<Index>")
                 Dim fldcount As Integer = 0
-                ' Index 0 of FieldValues is never written. Element numbers follow fldcount, so
-                ' they stay consecutive when a name is skipped.
-                For indx As Integer = 1 To Math.Min(fieldcount, FieldNames.Length) - 1
+                ' Element numbers follow fldcount, so they stay consecutive when a name is
+                ' skipped.
+                For indx As Integer = 0 To Math.Min(fieldcount, FieldNames.Length) - 1
                     XMLstrout = "<index" & fldcount + 1
                     If Not IsNothing(FieldNames(indx)) Then
                         If FieldNames(indx).ToLower = "filepath" Then
