@@ -420,6 +420,8 @@ Partial Public Class frmMain
             End If
             Return True
         Catch ex As Exception
+            popupWarning(ex.Message)
+            dbUpdateDocumentStatus(strUniqueID, "DBIndexRejected", ex.Message, 0)
             Return False
         End Try
 
