@@ -463,6 +463,8 @@ Partial Public Class frmMain
             End If
             Return True
         Catch ex As Exception
+            popupWarning(ex.Message)
+            ModDB.dbUpdateDocumentStatus(strUniqueID, "DBIndexRejected", ex.Message, 0)
             Return False
         End Try
     End Function
