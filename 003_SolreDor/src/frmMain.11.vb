@@ -402,6 +402,8 @@ Partial Public Class frmMain
             End If
             Return True
         Catch pdexcept As Exception
+            popupWarning(pdexcept.Message)
+            dbUpdateDocumentStatus(strUniqueID, "DBIndexRejected", pdexcept.Message, 0)
             Return False
         End Try
 
