@@ -74,6 +74,26 @@ Public Class FormHandlerTests
         End Try
     End Sub
 
+    ''' <summary>A mail server typed while Send Grid is chosen stays when the user then picks Others.</summary>
+    <Fact>
+    Public Sub AMailServerTypedStaysWhenOthersIsPickedAfterSendGrid()
+        Dim session As IRSessionDef = IRSession
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.radioSendGrid.Checked = True
+                          f.txtEmailServer.Text = "smtp.example.com"
+                          f.radioOthers.Checked = True
+                          Assert.False(f.radioSendGrid.Checked)
+                          Assert.Equal("smtp.example.com", f.txtEmailServer.Text)
+                          Assert.Equal("smtp.example.com", IRSession.mailServer)
+                      End Using
+                  End Sub)
+        Finally
+            IRSession = session
+        End Try
+    End Sub
+
     ''' <summary>A saved profile appears in the doc-type tree; clicking it opens it for editing.</summary>
     <Fact>
     Public Sub DocTypeTreeOpensASavedProfileForEditing()
