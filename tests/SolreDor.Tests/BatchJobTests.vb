@@ -365,6 +365,10 @@ Public Class BatchJobTests
         Assert.Equal(1, csv.Count(Function(l) l.StartsWith("FilePath|")))
         Assert.Equal({"first.png|", "second.png|"}, csv.Skip(1).Select(Function(l) l.Substring(0, l.IndexOf("|") + 1)).OrderBy(Function(l) l))
         Assert.Equal("Index", System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Name.LocalName)
+        ' the day's XML holds the last document released, as the CSV's last row does: its first entry, Zone1, holds the first mined value
+        Dim first = System.Xml.Linq.XDocument.Load(Path.Combine(outFolder, day & ".xml")).Root.Elements.First
+        Assert.Equal("Zone1", first.Attribute("name").Value)
+        Assert.Equal(csv.Last.Split("|"c)(1), first.Value)
     End Sub
 
     ''' <summary>
