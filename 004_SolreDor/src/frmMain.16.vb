@@ -208,6 +208,7 @@ Partial Public Class frmMain
                         IRServices(1) = ""
                         IRServices.PageBarcodeType(1) = ""
                         IRServices.ReadBarcodes(tempbarcodefile, 1, CLng(1), tsProgressBar)
+                        IO.File.Delete(tempbarcodefile)
 
                         Me.txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         Me.txtBarcodeExtraction.Text = IRServices(1)
