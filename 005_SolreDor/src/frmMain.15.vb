@@ -257,6 +257,7 @@ Partial Public Class frmMain
                         IRServices.PageBarcodeType(1) = ""
 
                         IRServices.ReadBarcodes(strFile, 1, 1)
+                        File.Delete(strFile)
                         txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         txtBarcodeExtraction.Text = IRServices.PageBarcodeValue(1)
                         txtBarcodeType.Text = IRServices.PageBarcodeType(1)
