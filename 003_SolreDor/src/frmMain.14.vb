@@ -198,6 +198,7 @@ Partial Public Class frmMain
                         IRServices.PageText(1) = ""
                         IRServices.PageBarcodeType(1) = ""
                         Dim result As Integer = IRServices.ReadBarcodes(sIndexTempfilename, 1, 1)
+                        File.Delete(sIndexTempfilename)
                         txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         txtBarcodeExtraction.Text = IRServices.PageText(1)
                         txtBarcodeType.Text = IRServices.PageBarcodeType(1)
