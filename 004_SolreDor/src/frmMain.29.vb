@@ -301,9 +301,10 @@ Partial Public Class frmMain
                             lblSearchResults.Text = "OCRing Page " & CurrentGDpage.ToString
 
                             myImgHeap = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True, 0)
+                            _gdPictureImaging.ConvertTo1Bpp(myImgHeap)
                             ' The render is written to a fixed temp name, overwritten for each
                             ' page.
-                            _gdPictureImaging.SaveAsTIFF(myImgHeap, Temp_Path() & "\ocrClip.tif", 4)
+                            Dim saveStatus As GdPictureStatus = _gdPictureImaging.SaveAsTIFF(myImgHeap, Temp_Path() & "\ocrClip.tif", 4)
                             _gdPictureImaging.ReleaseGdPictureImage(myImgHeap)
                             ' check settings of OCR here:
                             IRServices.OCRThickenCharacters = False
@@ -312,9 +313,9 @@ Partial Public Class frmMain
                             IRServices.OCRRemoveGridLines = True
 
 
-                            ' When OCR returns False the page is left unchanged and is not
-                            ' searched.
-                            If IRServices.OCRNicomZone("fullpage", Temp_Path() & "\ocrClip.tif", 1, 1, Temp_Path & "\ocrpage.pdf") = True Then
+                            ' When the save fails or OCR returns False the page is left unchanged
+                            ' and is not searched.
+                            If saveStatus = GdPictureStatus.OK AndAlso IRServices.OCRNicomZone("fullpage", Temp_Path() & "\ocrClip.tif", 1, 1, Temp_Path & "\ocrpage.pdf") = True Then
                                 ' now replace this page with the new OCR pdf:
 
                                 newpdf2.LoadFromFile(Temp_Path() & "\ocrpage.pdf", True)
@@ -333,7 +334,6 @@ Partial Public Class frmMain
                                 GdViewer1.DisplayPage(selectedPage)
                                 newpdf2.CloseDocument()
 
-                                _gdPictureImaging.ReleaseGdPictureImage(myImgHeap)
                                 ' The page kind becomes "ocr" so later passes send this page to
                                 ' SearchRegex instead of OCRing it again. "|pdfimage" does not
                                 ' contain "|image", so the two replaces never overlap.
