@@ -58,7 +58,8 @@ Partial Public Class frmMain
                     ' The page is rendered at the session DPI and written as a CCITT4 TIFF, which
                     ' is the file the OCR call reads. The image is released once it is saved.
                     Dim gdImageID = GDcurrentPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
-                    _gdPictureImaging.SaveAsTIFF(gdImageID, Temp_Path() & "\ocrClip.tif", GdPicture14.TiffCompression.TiffCompressionCCITT4)
+                    _gdPictureImaging.ConvertTo1Bpp(gdImageID)
+                    Dim saveStatus As GdPictureStatus = _gdPictureImaging.SaveAsTIFF(gdImageID, Temp_Path() & "\ocrClip.tif", GdPicture14.TiffCompression.TiffCompressionCCITT4)
                     _gdPictureImaging.ReleaseGdPictureImage(gdImageID)
                     ' These are OCR preprocessing flags that are set again for each page, so
                     ' settings left by earlier OCR work do not carry over.
@@ -66,7 +67,7 @@ Partial Public Class frmMain
                     IRServices.OCRRemUnderlines = False
                     IRServices.OCRSmooth = False
                     IRServices.OCRRemoveGridLines = True
-                    If IRServices.OCRNicomZone("fullpage", Temp_Path() & "\ocrClip.tif", 1, 1, Temp_Path() & "\ocrpage.pdf") Then
+                    If saveStatus = GdPictureStatus.OK AndAlso IRServices.OCRNicomZone("fullpage", Temp_Path() & "\ocrClip.tif", 1, 1, Temp_Path() & "\ocrpage.pdf") Then
                         objGdPictureDocument.LoadFromFile(Temp_Path() & "\ocrpage.pdf", True)
                         GDcurrentPDF.ClonePage(objGdPictureDocument, 1)
                         GDcurrentPDF.SwapPages(I, GDcurrentPDF.GetPageCount)
