@@ -549,6 +549,7 @@ Namespace EldaDorLib
                 If pdf.LoadFromFile(inPDF, False) <> GdPictureStatus.OK Then Return 0
                 Dim pages As Integer = pdf.GetPageCount
                 Dim mono As Boolean = Not inColor Or PDFSaveIsMono
+                Dim status As GdPictureStatus = GdPictureStatus.OK
                 SetProgress(inProgress, 0, pages)
                 For p As Integer = 1 To pages
                     If inLabel IsNot Nothing Then inLabel.Text = "Page " & p.ToString & " of " & pages.ToString
@@ -562,15 +563,16 @@ Namespace EldaDorLib
                     If p = 1 Then
                         tif = _gdImaging.TiffCreateMultiPageFromGdPictureImage(img)
                     Else
-                        _gdImaging.TiffAppendPageFromGdPictureImage(tif, img)
+                        If status = GdPictureStatus.OK Then status = _gdImaging.TiffAppendPageFromGdPictureImage(tif, img)
                         _gdImaging.ReleaseGdPictureImage(img)
                     End If
                     SetProgress(inProgress, p, pages)
                 Next
                 If tif = 0 Then Return 0
-                _gdImaging.TiffSaveAsMultiPageFile(tif, outTIF, If(mono, TiffCompression.TiffCompressionCCITT4, TiffCompression.TiffCompressionAUTO))
+                If status = GdPictureStatus.OK Then status = _gdImaging.TiffSaveAsMultiPageFile(tif, outTIF, If(mono, TiffCompression.TiffCompressionCCITT4, TiffCompression.TiffCompressionAUTO))
                 _gdImaging.TiffCloseMultiPageFile(tif)
                 _gdImaging.ReleaseGdPictureImage(tif)
+                If status <> GdPictureStatus.OK Then Return 0
                 Return pages
             Catch ex As Exception
                 WriteLog("ConvertPDF2TIF: " & ex.Message, 1)
