@@ -198,6 +198,7 @@ Partial Public Class frmMain
                         IRServices.PageText(1) = ""
                         IRServices.PageBarcodeType(1) = ""
                         Dim result As Integer = IRServices.ReadBarcodes(sIndexTempfilename, 1, 1)
+                        File.Delete(sIndexTempfilename)
                         txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         txtBarcodeExtraction.Text = IRServices.PageText(1)
                         txtBarcodeType.Text = IRServices.PageBarcodeType(1)
@@ -502,7 +503,8 @@ Partial Public Class frmMain
             ElseIf AdvTreeDocTypes.SelectedNode.DataKeyString.ToLower.Contains("document") Then
             End If
         Catch ex As Exception
-
+            enableDocTypeEditing(False)
+            popupWarning(ex.Message)
         End Try
     End Sub
     Private Sub btnMiningPan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnMiningPan.Click

@@ -164,15 +164,15 @@ Partial Public Class frmWatchFolder
             ' values already there.
             ReDim MiningPropsArray(ip).Fields(10)
 
-            ' If loading fails, a popup is shown, but processing settings are still loaded for
+            ' If loading fails, a popup is shown, and processing settings are not loaded for
             ' this index.
             If LoadProfileDBSettings(cls, MiningPropsArray(ip)) = False Then
                 popupFreemium("The document type " & cls & " does not exist")
+            Else
+                ' Both arrays are indexed by the profile's row position, so each must hold at least
+                ' nProfiles entries.
+                ProcessPropsArray(ip) = LoadProcessingSettings(MiningPropsArray(ip).DocumentType)
             End If
-
-            ' Both arrays are indexed by the profile's row position, so each must hold at least
-            ' nProfiles entries.
-            ProcessPropsArray(ip) = LoadProcessingSettings(MiningPropsArray(ip).DocumentType)
         Next
 
         btnStart.Tag = "running"
@@ -281,10 +281,10 @@ Partial Public Class frmWatchFolder
                 For ip As Integer = 0 To nProfiles - 1
                     _row = ProfileDataSet.Tables(0).Rows(ip)
                     Dim _id As Integer = CInt(_row("ID"))
-                    ' Only WorkflowName is checked for DBNull. A null in any other column throws
-                    ' here, and the Catch logs it, leaving the tree partly filled and btnStart
-                    ' unchanged.
-                    Dim sClass As String = CStr(_row("DocClassName"))
+                    ' WorkflowName and DocClassName are checked for DBNull. A null in any other
+                    ' column throws here, and the Catch logs it, leaving the tree partly filled and
+                    ' btnStart unchanged.
+                    Dim sClass As String = If(IsDBNull(_row("DocClassName")), "", CStr(_row("DocClassName")))
                     Dim docid As Integer = CInt(_row("ID"))
                     Dim SampleFile As String = CStr(_row.Item("SampleFile"))
                     Dim srcFolder As String = CStr(_row("SourceFolder"))

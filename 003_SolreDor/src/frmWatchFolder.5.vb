@@ -217,14 +217,22 @@ Partial Public Class frmWatchFolder
                             RejectFile(tmpUUID, NewFilePath, 0)
                             Continue For
                         End If
-                    ' HTML is only turned into a PDF here. No TIF is made, ActiveImage and
-                    ' ContentType are not set, and the result is not checked.
+                    ' HTML is turned into a PDF and then into the TIF that mining reads.
+                    ' ContentType is not set, and the PDF conversion result is not checked.
                     Case ".HTML", ".HTM"
 
                         Me.Cursor = Cursors.WaitCursor
                         IRServices.COnvertHTMLtoPDF(NewFilePath, tmpPath)
                         Me.Cursor = Cursors.Default
                         NewFilePath = tmpPath
+                        rtbLogging.Text &= "   Converting PDF to TIF" & System.Environment.NewLine
+                        numpages = IRServices.ConvertPDF2TIF(NewFilePath, SDSImagepath, False, PBarPage, lblPage)
+                        If numpages = 0 Then
+                            ModDB.DBAddException(tmpUUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                            RejectFile(tmpUUID, SourceFilePath, 0)
+                            Continue For
+                        End If
+                        ActiveFile.ActiveImage = SDSImagepath
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         ContentType = "image"
                         ActiveFile.ActiveImage = NewFilePath
@@ -341,7 +349,7 @@ Partial Public Class frmWatchFolder
                                 End If
                                 ' For converted files, NewFilePath is the converted PDF, not the
                                 ' source.
-                                WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue)
+                                If Not WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue) Then Continue For
                             Else
                                 rtbLogging.Text &= "   -Confidence levels Rejected to QA: " & docINOCRZoneConfidence & System.Environment.NewLine
                                 Dim details1 = ""
@@ -388,7 +396,7 @@ Partial Public Class frmWatchFolder
                                 File.Move(SourceFilePath, SourceFilePath & ".completed")
                             Else
                                 rtbLogging.Text &= "  -Releasing File" & System.Environment.NewLine
-                                WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue)
+                                If Not WatchReleaseFile(tmpUUID, NewFilePath, PDFFile, docBarcodeValue, docOCRZoneRegexValue) Then Continue For
                             End If
 
 

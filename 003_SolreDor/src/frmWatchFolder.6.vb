@@ -197,6 +197,14 @@ Partial Public Class frmWatchFolder
                     End If
                     Cursor = Cursors.Default
                     FileName = newFileName
+                    rtbLogging.Text &= "   -Converting PDF to TIF" & vbCrLf
+                    xIMGNumPages = IRServices.ConvertPDF2TIF(FileName, tempOCRFile, False, PBarPage, lblPage)
+                    If xIMGNumPages = 0 Then
+                        DBAddException(fileGUID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                        RejectFile(fileGUID, tiffFile, 0)
+                        Continue For
+                    End If
+                    ActiveFile.ActiveImage = tempOCRFile
                 ElseIf FileExt = ".tif" OrElse FileExt = ".tiff" OrElse FileExt = ".jpg" OrElse FileExt = ".jpeg" OrElse FileExt = ".png" Then
                     DocType = "image"
                     ActiveFile.ActiveImage = FileName
@@ -485,12 +493,13 @@ checkerrors:
             End If
 
             ' A busy file is checked a second time. If it is still busy, an exception is counted
-            ' and the file is not moved, but the function still returns True.
+            ' and the file is not moved, and the function returns False.
             If FileInUse(InFile) Then
                 If FileInUse(InFile) Then
                     mvarExceptionCount += 1
 
                     DBAddException(inGUID, "FileInUse", "Open File", "File is in use by another process")
+                    Return False
                 Else
                     MoveFile(InFile, outDestPath)
                 End If

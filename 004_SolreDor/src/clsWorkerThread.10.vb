@@ -143,11 +143,11 @@ Partial Public Class clsWorkerThread
                             If angleOCRLength > pageOCRLength Then
                                 'Set OCR from the rotated text
                                 OCRResult(x) = angleText
+                                pageOCRLength = angleOCRLength
                             End If
                         End If
 
-                        ' The stored value is always the unrotated pass's length, even when the
-                        ' rotated text was kept.
+                        ' The stored value is that of the pass whose text was kept.
                         tempOCRLength(x) = pageOCRLength
                     End If
 
@@ -156,7 +156,7 @@ Partial Public Class clsWorkerThread
                     If inFields(x).zoneLocation.Length > 3 Then
                         If Not (inFields(x).RegexRule = "") Then
                             'Apply Page Specific Regex Rule to the Text Result
-                            threadPages(x).OCRText = OCRResult(x)
+                            threadPages(1).OCRText = OCRResult(x)
                             OCRResult(x) = GetRegexExpression(inFields(x).RegexRule, OCRResult(x))
                             OCRResult(x) = CleanupResults(OCRResult(x), DocTypePropsArray(ThreadId).SplitIfContains, DocTypePropsArray(ThreadId).SplitOnCOntainingString)
                         Else
@@ -365,6 +365,7 @@ Partial Public Class clsWorkerThread
                         If angleOCRLength > pageOCRLength Then
                             'Set OCR from the rotated text
                             OCRResult(x) = angleText
+                            pageOCRLength = angleOCRLength
                         End If
                     End If
 

@@ -208,6 +208,7 @@ Partial Public Class frmMain
                         IRServices(1) = ""
                         IRServices.PageBarcodeType(1) = ""
                         IRServices.ReadBarcodes(tempbarcodefile, 1, CLng(1), tsProgressBar)
+                        IO.File.Delete(tempbarcodefile)
 
                         Me.txtBarcodeConfidence.Text = IRServices.PageConfidence(1)
                         Me.txtBarcodeExtraction.Text = IRServices(1)
@@ -457,7 +458,7 @@ Partial Public Class frmMain
 
     ''' <summary>
     ''' Loads the selected doc-type profile for editing. Root nodes only enable the editing
-    ''' controls. If no node is selected, tnode is Nothing and the Catch ends the method.
+    ''' controls. If no node is selected or the load fails, the Catch turns editing off and shows the error.
     ''' </summary>
     Private Sub btnDocTypeEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDocTypeEdit.Click
         Try
@@ -527,6 +528,8 @@ Partial Public Class frmMain
                 End If
             End If
         Catch ex As Exception
+            enableDocTypeEditing(False)
+            popupWarning(ex.Message)
         End Try
     End Sub
 

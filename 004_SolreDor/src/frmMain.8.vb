@@ -452,11 +452,13 @@ Partial Public Class frmMain
 
     Private Sub radioSendGrid_CheckedChanged(sender As Object, e As EventArgs) Handles radioSendGrid.CheckedChanged
         ' Each assignment raises its TextChanged handler, which copies the value into IRSession.
-        ' The handler also runs when the button is unchecked, which rewrites these fields again.
-        txtEmailUser.Text = "<SENDGRID_USER>"
-        txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
-        txtPort.Text = "587"
-        txtEmailServer.Text = "smtp.sendgrid.com"
+        ' The fields are written only when the button becomes checked.
+        If radioSendGrid.Checked Then
+            txtEmailUser.Text = "<SENDGRID_USER>"
+            txtEmailPassword.Text = "<SENDGRID_PASSWORD>"
+            txtPort.Text = "587"
+            txtEmailServer.Text = "smtp.sendgrid.com"
+        End If
     End Sub
 
     Private Sub radioOthers_CheckedChanged(sender As Object, e As EventArgs) Handles radioOthers.CheckedChanged
@@ -843,7 +845,8 @@ Partial Public Class frmMain
     Private Sub TabPrivacyAnalysis_Click(sender As Object, e As EventArgs) Handles TabPrivacyAnalysis.Click
         Try
             ' The auditor tab is selected and the menu collapsed before the tree fills. The search
-            ' text and the date input filter the infractions shown, and any failure is discarded.
+            ' text and the date input filter the infractions shown, and any failure is shown in a
+            ' message box.
             tabMain.SelectedTab = tabItemAuditor
 
             CollapseMenuPanel()
@@ -852,7 +855,7 @@ Partial Public Class frmMain
                                            DateInputAuditor.Value)
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 

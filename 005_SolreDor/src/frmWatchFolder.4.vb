@@ -222,6 +222,15 @@ Partial Public Class frmWatchFolder
                         IRServices.COnvertHTMLtoPDF(filePath, sString)
                         Me.Cursor = System.Windows.Forms.Cursors.Default
                         filePath = sString
+                        rtbLogging.Text = rtbLogging.Text & "   Converting PDF to TIF" & vbCrLf
+                        nImages = IRServices.ConvertPDF2TIF(filePath, extractedFile, False, PBarPage, lblPage)
+                        If nImages = 0 Then
+                            DBAddException(UniqueID, "PDF Document", "ConvertPDF2TIF", "The File could not be converted to TIF")
+                            RejectFile(UniqueID, workingFile, 0)
+                            Continue For
+                        Else
+                            ActiveFile.ActiveImage = extractedFile
+                        End If
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"
                         docType = "image"
                         ' ActiveImage is the original image, not the extracted TIF.
@@ -326,7 +335,7 @@ Partial Public Class frmWatchFolder
                                     End If
                                 End If
 
-                                WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex)
+                                If Not WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex) Then Continue For
                             Else
                                 rtbLogging.Text &= "   -Confidence levels Rejected to QA: " & sPageConfidence & vbCrLf
                                 Dim stmp As String = ""
@@ -357,7 +366,7 @@ Partial Public Class frmWatchFolder
                                 File.Move(workingFile, workingFile & ".completed")
                             Else
                                 rtbLogging.Text &= "  -Releasing File" & vbCrLf
-                                WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex)
+                                If Not WatchReleaseFile(UniqueID, filePath, fStream, sBarcode, sRegex) Then Continue For
                             End If
                         End If
                     Else
@@ -368,7 +377,7 @@ Partial Public Class frmWatchFolder
                     Application.DoEvents()
                     Thread.Sleep(IRSession.SleepWait)
                     ' Only files that reach this point are marked Completed. Every Continue For
-                    ' above leaves the status to RejectFile or QAFile.
+                    ' above leaves the status to RejectFile, QAFile or WatchReleaseFile.
                     dbUpdateDocumentStatus(UniqueID, "Completed", "", 0)
 
 

@@ -74,6 +74,26 @@ Public Class FormHandlerTests
         End Try
     End Sub
 
+    ''' <summary>A mail server typed while Send Grid is chosen stays when the user then picks Others.</summary>
+    <Fact>
+    Public Sub AMailServerTypedStaysWhenOthersIsPickedAfterSendGrid()
+        Dim session As IRSessionDef = IRSession
+        Try
+            OnSta(Sub()
+                      Using f As frmMain = OpenMainWindow()
+                          f.radioSendGrid.Checked = True
+                          f.txtEmailServer.Text = "smtp.example.com"
+                          f.radioOthers.Checked = True
+                          Assert.False(f.radioSendGrid.Checked)
+                          Assert.Equal("smtp.example.com", f.txtEmailServer.Text)
+                          Assert.Equal("smtp.example.com", IRSession.mailServer)
+                      End Using
+                  End Sub)
+        Finally
+            IRSession = session
+        End Try
+    End Sub
+
     ''' <summary>A saved profile appears in the doc-type tree; clicking it opens it for editing.</summary>
     <Fact>
     Public Sub DocTypeTreeOpensASavedProfileForEditing()
@@ -142,6 +162,25 @@ Public Class FormHandlerTests
               End Sub)
     End Sub
 
+    ''' <summary>In the PDF save options, a user password that differs from its confirmation is not stored: the dialog stays open.</summary>
+    <Fact>
+    Public Sub AUserPasswordUnlikeItsConfirmationIsNotSavedInTheSaveOptions()
+        OnSta(Sub()
+                  PDFSettings.PDFUserPassword = ""
+                  Using dlg As New frmSave
+                      dlg.Show()
+                      dlg.chkDisablePrint.Checked = True
+                      dlg.txtOwner1.Text = "owner"
+                      dlg.txtOwner2.Text = "owner"
+                      dlg.txtUser1.Text = "reader"
+                      dlg.txtUser2.Text = "raeder"
+                      dlg.btnSave.PerformClick()
+                      Assert.Equal("", PDFSettings.PDFUserPassword)
+                      Assert.True(dlg.Visible)
+                  End Using
+              End Sub)
+    End Sub
+
     ''' <summary>Documents held in Releasing go back to QC.</summary>
     <Fact>
     Public Sub ClearReleasesReturnsReleasingDocumentsToQC()
@@ -155,6 +194,19 @@ Public Class FormHandlerTests
                       Assert.Equal("QC", rows.Tables(0).Rows(0)("Status").ToString)
                       ' out of the queue again: a later window's start opens the first QC row
                       dbUpdateQCStatus(id, "Deleted", "")
+                  End Using
+              End Sub)
+    End Sub
+
+    ''' <summary>An anchor word pasted with a space in it loses the space and keeps all its letters.</summary>
+    <Fact>
+    Public Sub AnAnchorWordPastedWithASpaceKeepsItsLetters()
+        OnSta(Sub()
+                  Using f As frmMain = OpenMainWindow()
+                      f.txtAnchorWord.Text = ""
+                      f.txtAnchorWord.SelectedText = "Invoice No"
+                      Assert.Equal("InvoiceNo", f.txtAnchorWord.Text)
+                      Assert.Equal("InvoiceNo", MiningProps.AnchorString)
                   End Using
               End Sub)
     End Sub

@@ -199,6 +199,22 @@ Public Class WorkerJobTests
     End Sub
 
     <Fact>
+    Public Sub WorkerReportsAPdfItCouldNotWriteAsTif()
+        Dim root As String = NewFolder()
+        Dim png As String = Path.Combine(root, "page.png"), pdf As String = Path.Combine(root, "page.pdf")
+        MakePage(png, "", "Page one")
+        IRSession.RenderDPI = 200
+        Dim worker As New clsWorkerThread(1)
+        Dim pages As Integer
+        Assert.True(worker.ConvertImage2PDF(png, pdf, pages))
+        ' the PDF reads, but its TIFF cannot be written where there is no folder
+        Dim item As New clsWorkerThread.BatchItems With {.sourcefile = pdf, .ImageFile = Path.Combine(root, "no such folder", "page.tif")}
+        Dim docType As String = "", err As String = ""
+        Assert.Equal(0, worker.ConvertPDF2TIF(New GdPicture14.GdPicturePDF, item, False, Nothing, Nothing, docType, err))
+        Assert.NotEqual("", err)
+    End Sub
+
+    <Fact>
     Public Sub WorkerReadsTheTextOfAZoneAndNamesTheReleasedFileAfterIt()
         Dim root As String = NewFolder()
         Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
@@ -240,6 +256,27 @@ Public Class WorkerJobTests
                 If r(0).ToString = name Then dbUpdateDocumentStatus(r(1).ToString, "Deleted", "", 0)
             Next
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub LanmeRixZoneOfTwoWordsIsReleasedAtTheConfidenceOfItsWords()
+        Dim root As String = NewFolder()
+        Dim inFolder As String = Directory.CreateDirectory(Path.Combine(root, "in")).FullName
+        MakePage(Path.Combine(inFolder, "letter.png"), "", "ZEBRA CROSSING")
+        OCRSettings.OCRMode = "lanmerix"
+        UseMariaDBAudit()
+        Dim mining As New MiningDef With {.DocumentType = "Letters", .SourceFolder = inFolder, .DestinationFolder = Path.Combine(root, "out"),
+            .BackupFolder = Path.Combine(root, "backup"), .FileRenameString = "%filename", .FolderString = "", .WorkflowName = "", .TextMining = True, .QAConfidence = 60}
+        ReDim mining.Fields(10)
+        mining.Fields(1).Name = "Words"
+        mining.Fields(1).zoneLocation = "OCR:80:395:1200:80"
+        Try
+            ' the zone's text has a space: its quality is the average over its two words, not half of it
+            RunBatch(inFolder, mining, LoadProcessingSettings("none"))
+        Finally
+            OCRSettings.OCRMode = "tesseract"
+        End Try
+        Assert.True(File.Exists(Path.Combine(mining.DestinationFolder, "letter.pdf")))
     End Sub
 
     <Fact>
