@@ -57,6 +57,13 @@ Public Class IndexProfileTests
         f.RibbonTabIndex.PerformClick()
     End Sub
 
+    ''' <summary>A blank one-page PDF at /tmp/(profile).pdf, the document a test opens for indexing.</summary>
+    Private Shared Function BlankPdf(profile As String) As String
+        Dim pdf As String = "/tmp/" & profile & ".pdf", doc As New GdPicture14.GdPicturePDF
+        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Return pdf
+    End Function
+
     Private Shared Function FieldList() As String
         If Not LoadIndexSettings() Then Return ""
         Return String.Join(",", IndexDataSet.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("FieldName") & ":" & r("DataType")))
@@ -141,9 +148,7 @@ Public Class IndexProfileTests
     <Fact>
     Public Sub ALoadedDocumentIsIndexedWithTheProfilesFields()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile()
-        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile, fields As String = "", indexed As DataSet = Nothing
-        Dim doc As New GdPicture14.GdPicturePDF
-        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Dim pdf As String = BlankPdf(profile), dest As String = "/tmp/" & profile, fields As String = "", indexed As DataSet = Nothing
         Directory.CreateDirectory(dest)
         Try
             OnSta(Sub()
@@ -171,9 +176,7 @@ Public Class IndexProfileTests
     <Fact>
     Public Sub ADropdownShowsItsDefaultPastABlankSourceValue()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile(), resp As String = "", picked As String = "", fields As String = ""
-        Dim pdf As String = "/tmp/" & profile & ".pdf", db As String = "/tmp/" & profile & ".mdb"
-        Dim doc As New GdPicture14.GdPicturePDF
-        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Dim pdf As String = BlankPdf(profile), db As String = "/tmp/" & profile & ".mdb"
         Assert.True(InsertRecord("INSERT INTO dbindex (IndexName, FieldName, DataType, DefaultValue, ShowUI, DisplayName, InputBoxType, AllowModify, DisplayOrder, DropDownSourceTable, DropDownTextField) VALUES ('" &
                                  profile & "', 'Colour', 'Text', 'Beta', Yes, 'Colour', 'DropDownBox', Yes, 0, 'Colours', 'Colour')", "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb; User Id=; Password=", "access", resp), resp)
         For Each sql As String In {"CREATE TABLE Colours (Colour VARCHAR(20))", "INSERT INTO Colours (Colour) VALUES ('')", "INSERT INTO Colours (Colour) VALUES ('Beta')"}
@@ -205,9 +208,7 @@ Public Class IndexProfileTests
     <Fact>
     Public Sub TheIndexedFileNameKeepsTheCaseOfItsTemplate()
         Dim index As IndexingDef = IndexProps, profile As String = SavedProfile("Invoice_%Client")
-        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile
-        Dim doc As New GdPicture14.GdPicturePDF
-        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Dim pdf As String = BlankPdf(profile), dest As String = "/tmp/" & profile
         Directory.CreateDirectory(dest)
         Try
             OnSta(Sub()
@@ -233,9 +234,7 @@ Public Class IndexProfileTests
         Dim conn As String = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & App_Path() & "EldaDorComposer.mdb"
         Assert.True(InsertRecord("UPDATE dbindex SET RegexRule='^[A-Z]+$' WHERE IndexName='" & profile & "' AND FieldName='Client'", conn, "access", resp), resp)
         Assert.True(InsertRecord("UPDATE dbindex SET Required=Yes WHERE IndexName='" & profile & "' AND FieldName='DocDate'", conn, "access", resp), resp)
-        Dim pdf As String = "/tmp/" & profile & ".pdf", dest As String = "/tmp/" & profile
-        Dim doc As New GdPicture14.GdPicturePDF
-        doc.NewPDF() : doc.NewPage(600, 800) : doc.SaveToFile(pdf)
+        Dim pdf As String = BlankPdf(profile), dest As String = "/tmp/" & profile
         Directory.CreateDirectory(dest)
         Try
             OnSta(Sub()
