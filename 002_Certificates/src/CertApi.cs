@@ -10,37 +10,37 @@ namespace Certificates {
 	internal static unsafe class CertApi {
 		/// <summary>CertNameToStrW.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertNameToStrW", CharSet = CharSet.Unicode)]
-		public static extern int s(int dwCertEncodingType, ref CRYPT_BLOB pName, uint dwStrType, char* psz, int csz);
+		public static extern int CertNameToStr(int dwCertEncodingType, ref CRYPT_BLOB pName, uint dwStrType, char* psz, int csz);
 		/// <summary>CertAddCertificateContextToStore.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertAddCertificateContextToStore", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool A(IntPtr hCertStore, CERT_CONTEXT* pCertContext, int dwAddDisposition, CERT_CONTEXT** ppStoreContext);
+		public static extern bool CertAddCertificateContextToStore(IntPtr hCertStore, CERT_CONTEXT* pCertContext, int dwAddDisposition, CERT_CONTEXT** ppStoreContext);
 		/// <summary>CertAddEncodedCertificateToStore.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertAddEncodedCertificateToStore", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool j(IntPtr hCertStore, int dwCertEncodingType, byte* pbCertEncoded, int cbCertEncoded, int dwAddDisposition, ref CERT_CONTEXT* ppCertContext);
+		public static extern bool CertAddEncodedCertificateToStore(IntPtr hCertStore, int dwCertEncodingType, byte* pbCertEncoded, int cbCertEncoded, int dwAddDisposition, ref CERT_CONTEXT* ppCertContext);
 		/// <summary>CertStrToNameW.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertStrToNameW", CharSet = CharSet.Unicode, SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool B(int dwCertEncodingType, string pszX500, int dwStrType, IntPtr pvReserved, IntPtr pbEncoded, ref int pcbEncoded, IntPtr ppszError);
+		public static extern bool CertStrToName(int dwCertEncodingType, string pszX500, int dwStrType, IntPtr pvReserved, IntPtr pbEncoded, ref int pcbEncoded, IntPtr ppszError);
 		/// <summary>CertFindCertificateInStore.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertFindCertificateInStore", SetLastError = true)]
-		public static extern CERT_CONTEXT* w(IntPtr hCertStore, int dwCertEncodingType, int dwFindFlags, int dwFindType, IntPtr pvFindPara, CERT_CONTEXT* pPrevCertContext);
+		public static extern CERT_CONTEXT* CertFindCertificateInStore(IntPtr hCertStore, int dwCertEncodingType, int dwFindFlags, int dwFindType, IntPtr pvFindPara, CERT_CONTEXT* pPrevCertContext);
 		/// <summary>CertGetCertificateContextProperty.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertGetCertificateContextProperty", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool q(CERT_CONTEXT* pCertContext, int dwPropId, IntPtr pvData, ref int pcbData);
+		public static extern bool CertGetCertificateContextProperty(CERT_CONTEXT* pCertContext, int dwPropId, IntPtr pvData, ref int pcbData);
 		/// <summary>CertGetCertificateContextProperty for CERT_KEY_PROV_INFO_PROP_ID.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertGetCertificateContextProperty", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool l(CERT_CONTEXT* pCertContext, int dwPropId, CryptKeyProvInfo* pvData, ref int pcbData);
+		public static extern bool CertGetCertificateContextProperty(CERT_CONTEXT* pCertContext, int dwPropId, CryptKeyProvInfo* pvData, ref int pcbData);
 		/// <summary>CertDeleteCertificateFromStore.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "CertDeleteCertificateFromStore", SetLastError = true)]
 		[return: MarshalAs(UnmanagedType.Bool)]
-		public static extern bool S(CERT_CONTEXT* pCertContext);
+		public static extern bool CertDeleteCertificateFromStore(CERT_CONTEXT* pCertContext);
 		/// <summary>PFXImportCertStore.</summary>
 		[DllImport("crypt32.dll", EntryPoint = "PFXImportCertStore", CharSet = CharSet.Unicode, SetLastError = true)]
-		public static extern IntPtr r(CRYPT_BLOB* pPFX, string szPassword, uint dwFlags);
+		public static extern IntPtr PFXImportCertStore(CRYPT_BLOB* pPFX, string szPassword, uint dwFlags);
 	}
 
 	/// <summary>CRYPT_KEY_PROV_INFO: container (b), provider (w), provider type (da), flags (v).</summary>

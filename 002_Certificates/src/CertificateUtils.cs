@@ -49,7 +49,7 @@ namespace Certificates {
             fixed (char* chars = buffer) {
                 // Formats the name into a 1001-char buffer. It returns "" if formatting fails.
                 // This method does not check context for null, unlike the getters above.
-                if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, chars, buffer.Length) != 0) {
+                if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, chars, buffer.Length) != 0) {
                     name = new string(chars);
                 }
             }
@@ -71,7 +71,7 @@ namespace Certificates {
             string name = "";
             char[] buffer = new char[1001];
             fixed (char* chars = buffer) {
-                if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, chars, buffer.Length) != 0) {
+                if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, chars, buffer.Length) != 0) {
                     name = new string(chars);
                 }
             }
@@ -106,7 +106,7 @@ namespace Certificates {
 
         internal static unsafe void AddCertificateToStore(nint store, nint certContext, int disposition) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
-            if (!CertApi.A(store, context, disposition, null)) {
+            if (!CertApi.CertAddCertificateContextToStore(store, context, disposition, null)) {
                 throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store: " + ErrorText.A(ErrorText.y()));
             }
         }
@@ -118,7 +118,7 @@ namespace Certificates {
         internal static unsafe void AddEncodedCertificate(nint store, byte[] encoded, int disposition, ref nint added) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) added;
             fixed (byte* data = encoded) {
-                if (!CertApi.j(store, 65537, data, encoded.Length, disposition, ref context)) {
+                if (!CertApi.CertAddEncodedCertificateToStore(store, 65537, data, encoded.Length, disposition, ref context)) {
                     throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store.");
                 }
             }
@@ -289,22 +289,22 @@ namespace Certificates {
                 // with a 2000-byte capacity. The encoded name then serves as the exact-match
                 // search key. The return value is not checked: if encoding fails, the search below
                 // simply finds nothing and the fallbacks run.
-                CertApi.B(65537, subject, 2, IntPtr.Zero, nameBlob.pbData, ref nameBlob.cbData, IntPtr.Zero);
+                CertApi.CertStrToName(65537, subject, 2, IntPtr.Zero, nameBlob.pbData, ref nameBlob.cbData, IntPtr.Zero);
                 // First attempt: exact match on the encoded subject name. It must run inside the
                 // fixed block because nameBlob points into encodedName.
-                context = CertApi.w(store, 65537, 0, 131079, (IntPtr) (void*) (&nameBlob), null);
+                context = CertApi.CertFindCertificateInStore(store, 65537, 0, 131079, (IntPtr) (void*) (&nameBlob), null);
             }
             // Second attempt: walk every certificate and compare its subject in display form. The
             // raw strings are tried first, then both sides normalized, so "CN=a, O=b" can match
             // "O=b,CN=a".
             if (context == null) {
                 previous = null;
-                while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     char[] nameChars = new char[1001];
                     nameChars[0] = '\0';
                     bool matched;
                     fixed (char* namePtr = nameChars) {
-                        string name = CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, nameChars.Length) != 0 ? new string(namePtr) : "";
+                        string name = CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Subject, 536870915u, namePtr, nameChars.Length) != 0 ? new string(namePtr) : "";
                         matched = IsSubjectMatch(subject, name) || IsSubjectMatch(NormalizeDistinguishedName(subject), NormalizeDistinguishedName(name));
                     }
                     if (matched) break;
@@ -323,12 +323,12 @@ namespace Certificates {
                     // the fixed block.
                     fixed (char* subjectPtr = (subject + "\0").ToCharArray()) {
                         findParameter = (IntPtr) (void*) subjectPtr;
-                        context = CertApi.w(store, 65537, 0, 524295, findParameter, null);
+                        context = CertApi.CertFindCertificateInStore(store, 65537, 0, 524295, findParameter, null);
                     }
                 }
                 else if (subject.Equals("*")) {
                     previous = null;
-                    while ((context = CertApi.w(store, 65537, 0, 0, findParameter, previous)) != null) {
+                    while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, findParameter, previous)) != null) {
                         // With "*" and no private-key requirement, the first certificate in the
                         // store is taken.
                         if (!requirePrivateKey) break;
@@ -358,7 +358,7 @@ namespace Certificates {
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* candidate;
                 previous = null;
-                while (wanted != null && (candidate = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while (wanted != null && (candidate = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     // Lengths are compared first so the byte loop only runs on equal-sized
                     // encodings and never reads past either buffer.
                     if ((*wanted).cbCertEncoded == (*candidate).cbCertEncoded) {
@@ -393,11 +393,11 @@ namespace Certificates {
         internal static unsafe nint FindBySerialAndIssuer(nint store, string issuer, string serialNumber) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context;
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* previous = null;
-            while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+            while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                 string issuerName = "";
                 char[] nameChars = new char[1001];
                 fixed (char* namePtr = nameChars) {
-                    if (CertApi.s((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, namePtr, nameChars.Length) != 0) {
+                    if (CertApi.CertNameToStr((*context).dwCertEncodingType, ref (*(*context).pCertInfo).Issuer, 536870915u, namePtr, nameChars.Length) != 0) {
                         issuerName = new string(namePtr);
                     }
                 }
@@ -431,13 +431,13 @@ namespace Certificates {
                     nsoftware.Sys.Internal.Public.CRYPT_BLOB hashBlob;
                     hashBlob.cbData = thumbprint.Length;
                     hashBlob.pbData = (IntPtr) (void*) hashPtr;
-                    context = CertApi.w(store, 65537, 0, findType, (IntPtr) (void*) (&hashBlob), null);
+                    context = CertApi.CertFindCertificateInStore(store, 65537, 0, findType, (IntPtr) (void*) (&hashBlob), null);
                 }
             }
             else if (thumbprint.Length == 32) {
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* previous = null;
                 System.Security.Cryptography.HashAlgorithm sha256 = System.Security.Cryptography.HashAlgorithm.Create("SHA256");
-                while ((context = CertApi.w(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
+                while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
                     byte[] hash = sha256.ComputeHash(H((IntPtr) (void*) context));
                     int matched = 0;
                     // Counts matching leading bytes. Only a full match of all 32 bytes stops the
@@ -515,7 +515,7 @@ namespace Certificates {
             int size = 1000;
             byte[] buffer = new byte[size];
             fixed (byte* data = buffer) {
-                if (!CertApi.q((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 2, (IntPtr) (void*) data, ref size)) {
+                if (!CertApi.CertGetCertificateContextProperty((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 2, (IntPtr) (void*) data, ref size)) {
                     return "";
                 }
                 CryptKeyProvInfo* info = (CryptKeyProvInfo*) data;
@@ -531,19 +531,19 @@ namespace Certificates {
             // Always asks for the first certificate with no previous context. The loop ends only
             // because CertApi.S, called on each certificate, makes the next call return a
             // different one or none. Without that, this would repeat forever.
-            while ((context = CertApi.w(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
+            while ((context = CertApi.CertFindCertificateInStore(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
                 int size = 512;
                 nint provider = IntPtr.Zero;
                 byte[] infoBuffer = new byte[size];
                 fixed (byte* infoData = infoBuffer) {
                     // For each certificate with key-provider info, the provider context is acquired
                     // with an added flag taken from that info. The acquired handle is not kept.
-                    if (CertApi.l(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
+                    if (CertApi.CertGetCertificateContextProperty(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
                         info = *(CryptKeyProvInfo*) infoData;
                         nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.b), new string(info.w), info.da, info.v | 16u);
                     }
                 }
-                CertApi.S(context);
+                CertApi.CertDeleteCertificateFromStore(context);
             }
         }
 
@@ -552,7 +552,7 @@ namespace Certificates {
             int size = 1000;
             byte[] buffer = new byte[size];
             fixed (byte* data = buffer) {
-                if (!CertApi.q((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 11, (IntPtr) (void*) data, ref size)) {
+                if (!CertApi.CertGetCertificateContextProperty((nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext, 11, (IntPtr) (void*) data, ref size)) {
                     return "";
                 }
                 // The friendly name is read from the buffer as a NUL-terminated UTF-16 string. A
@@ -608,12 +608,12 @@ namespace Certificates {
             // persistence bit chosen above.
             nint store = IntPtr.Zero;
             for (int i = 0; store == IntPtr.Zero && i < flagSets.Length; i++) {
-                store = CertApi.r(&blob, password, flagSets[i]);
+                store = CertApi.PFXImportCertStore(&blob, password, flagSets[i]);
                 // An empty password and a null password can be treated differently by the import
                 // call, so after an empty password fails, the same flag set is retried with null
                 // before moving on to the next set.
                 if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                    store = CertApi.r(&blob, (string) null, flagSets[i]);
+                    store = CertApi.PFXImportCertStore(&blob, (string) null, flagSets[i]);
                 }
             }
             if (store == IntPtr.Zero) {
@@ -635,10 +635,10 @@ namespace Certificates {
                 // of a persistKeys switch.
                 uint[] flagSets = new uint[] { 1u | extraFlags, 33u | extraFlags };
                 for (int i = 0; store == IntPtr.Zero && i < flagSets.Length; i++) {
-                    store = CertApi.r(&blob, password, flagSets[i]);
+                    store = CertApi.PFXImportCertStore(&blob, password, flagSets[i]);
                     // The empty-password retry with null happens here as well, once per flag set.
                     if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                        store = CertApi.r(&blob, (string) null, flagSets[i]);
+                        store = CertApi.PFXImportCertStore(&blob, (string) null, flagSets[i]);
                     }
                 }
                 if (store == IntPtr.Zero) {
