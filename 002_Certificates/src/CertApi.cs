@@ -46,10 +46,10 @@ namespace Certificates {
 	/// <summary>CRYPT_KEY_PROV_INFO: container (b), provider (w), provider type (da), flags (v).</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct CryptKeyProvInfo {
-		public char* b;
-		public char* w;
-		public uint da;
-		public uint v;
+		public char* pwszContainerName;
+		public char* pwszProvName;
+		public uint dwProvType;
+		public uint dwFlags;
 		public uint cProvParam;
 		public IntPtr rgProvParam;
 		public uint dwKeySpec;
@@ -58,47 +58,47 @@ namespace Certificates {
 	/// <summary>SCH_CREDENTIALS (SCH_CREDENTIALS_VERSION 5).</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelCredential {
-		public uint M;                                   // dwVersion
-		public uint x;                                   // dwCredFormat
-		public uint t;                                   // cCreds
-		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** N; // paCred
-		public void* e;                                  // hRootStore
-		public uint p;                                   // cMappers
-		public void* B;                                  // aphMappers
-		public uint I;                                   // dwSessionLifespan
-		public uint v;                                   // dwFlags
-		public uint L;                                   // cTlsParameters
-		public SchannelPolicy* de;                       // pTlsParameters
+		public uint dwVersion;                                   // dwVersion
+		public uint dwCredFormat;                                   // dwCredFormat
+		public uint cCreds;                                   // cCreds
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred; // paCred
+		public void* hRootStore;                                  // hRootStore
+		public uint cMappers;                                   // cMappers
+		public void* aphMappers;                                  // aphMappers
+		public uint dwSessionLifespan;                                   // dwSessionLifespan
+		public uint dwFlags;                                   // dwFlags
+		public uint cTlsParameters;                                   // cTlsParameters
+		public SchannelPolicy* pTlsParameters;                       // pTlsParameters
 	}
 
 	/// <summary>TLS_PARAMETERS.</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelPolicy {
-		public uint M;                                   // cAlpnIds
-		public IntPtr V;                                 // rgstrAlpnIds
-		public uint w;                                   // grbitDisabledProtocols
+		public uint cAlpnIds;                                   // cAlpnIds
+		public IntPtr rgstrAlpnIds;                                 // rgstrAlpnIds
+		public uint grbitDisabledProtocols;                                   // grbitDisabledProtocols
 		public uint cDisabledCrypto;
-		public void* dd;                                 // pDisabledCrypto
-		public uint P;                                   // dwFlags
+		public void* pDisabledCrypto;                                 // pDisabledCrypto
+		public uint dwFlags;                                   // dwFlags
 	}
 
 	/// <summary>SCHANNEL_CRED (SCHANNEL_CRED_VERSION 4).</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelCredentialEx {
-		public uint L;                                   // dwVersion
-		public uint K;                                   // cCreds
-		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** b; // paCred
-		public void* V;                                  // hRootStore
-		public uint n;                                   // cMappers
-		public void* dc;                                 // aphMappers
-		public uint C;                                   // cSupportedAlgs
-		public uint* B;                                  // palgSupportedAlgs
-		public int M;                                    // grbitEnabledProtocols
-		public int x;                                    // dwMinimumCipherStrength
-		public int t;                                    // dwMaximumCipherStrength
-		public uint J;                                   // dwSessionLifespan
-		public uint d;                                   // dwFlags
-		public uint W;                                   // dwCredFormat
+		public uint dwVersion;                                   // dwVersion
+		public uint cCreds;                                   // cCreds
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred; // paCred
+		public void* hRootStore;                                  // hRootStore
+		public uint cMappers;                                   // cMappers
+		public void* aphMappers;                                 // aphMappers
+		public uint cSupportedAlgs;                                   // cSupportedAlgs
+		public uint* palgSupportedAlgs;                                  // palgSupportedAlgs
+		public int grbitEnabledProtocols;                                    // grbitEnabledProtocols
+		public int dwMinimumCipherStrength;                                    // dwMinimumCipherStrength
+		public int dwMaximumCipherStrength;                                    // dwMaximumCipherStrength
+		public uint dwSessionLifespan;                                   // dwSessionLifespan
+		public uint dwFlags;                                   // dwFlags
+		public uint dwCredFormat;                                   // dwCredFormat
 	}
 
 	/// <summary>Text of Windows error codes.</summary>

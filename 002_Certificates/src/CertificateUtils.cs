@@ -519,7 +519,7 @@ namespace Certificates {
                     return "";
                 }
                 CryptKeyProvInfo* info = (CryptKeyProvInfo*) data;
-                name = new string((*info).b);
+                name = new string((*info).pwszContainerName);
             }
             return name;
         }
@@ -540,7 +540,7 @@ namespace Certificates {
                     // with an added flag taken from that info. The acquired handle is not kept.
                     if (CertApi.CertGetCertificateContextProperty(context, 2, (CryptKeyProvInfo*) infoData, ref size)) {
                         info = *(CryptKeyProvInfo*) infoData;
-                        nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.b), new string(info.w), info.da, info.v | 16u);
+                        nsoftware.Sys.Internal.Public.WinSSL.CryptAcquireContext.Invoke(ref provider, new string(info.pwszContainerName), new string(info.pwszProvName), info.dwProvType, info.dwFlags | 16u);
                     }
                 }
                 CertApi.CertDeleteCertificateFromStore(context);
@@ -681,59 +681,59 @@ namespace Certificates {
             // and cipher list directly.
             if ((protocols & 12288) == 12288) {
                 uint allProtocols = 16380u;
-                credential.x = 0u;
-                credential.t = 0u;
-                credential.N = null;
-                credential.e = null;
-                credential.p = 0u;
-                credential.B = null;
-                credential.I = 0u;
-                credential.L = 0u;
-                credential.de = null;
-                credential.M = 5u;
-                credential.v = flags;
+                credential.dwCredFormat = 0u;
+                credential.cCreds = 0u;
+                credential.paCred = null;
+                credential.hRootStore = null;
+                credential.cMappers = 0u;
+                credential.aphMappers = null;
+                credential.dwSessionLifespan = 0u;
+                credential.cTlsParameters = 0u;
+                credential.pTlsParameters = null;
+                credential.dwVersion = 5u;
+                credential.dwFlags = flags;
                 if (certContext != IntPtr.Zero) {
                     certificate = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
                     // certificates points at a local variable on this stack frame. It stays valid
                     // because the acquire call below runs before the method returns.
                     certificates = &certificate;
                     if (certificate != null) {
-                        credential.t = 1u;
-                        credential.N = certificates;
+                        credential.cCreds = 1u;
+                        credential.paCred = certificates;
                     }
                 }
-                credential.L = 1u;
+                credential.cTlsParameters = 1u;
                 // parameters is filled in after its address is stored. The order does not matter
                 // as long as every field is set before the acquire call.
-                credential.de = &parameters;
-                parameters.dd = null;
-                parameters.w = allProtocols & (uint) ~protocols;
-                parameters.M = 0u;
-                parameters.V = IntPtr.Zero;
-                parameters.P = flags;
+                credential.pTlsParameters = &parameters;
+                parameters.pDisabledCrypto = null;
+                parameters.grbitDisabledProtocols = allProtocols & (uint) ~protocols;
+                parameters.cAlpnIds = 0u;
+                parameters.rgstrAlpnIds = IntPtr.Zero;
+                parameters.dwFlags = flags;
                 status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&credential), 0u, 0u, handle, (void*) (&expiry));
             }
             else {
-                legacyCredential.V = null;
-                legacyCredential.K = 0u;
-                legacyCredential.n = 0u;
-                legacyCredential.C = 0u;
-                legacyCredential.t = 0;
-                legacyCredential.J = 0u;
-                legacyCredential.dc = null;
-                legacyCredential.b = null;
-                legacyCredential.B = null;
-                legacyCredential.W = 0u;
-                legacyCredential.L = 4u;
-                legacyCredential.M = protocols;
-                legacyCredential.d = flags;
-                legacyCredential.x = minimumStrength;
+                legacyCredential.hRootStore = null;
+                legacyCredential.cCreds = 0u;
+                legacyCredential.cMappers = 0u;
+                legacyCredential.cSupportedAlgs = 0u;
+                legacyCredential.dwMaximumCipherStrength = 0;
+                legacyCredential.dwSessionLifespan = 0u;
+                legacyCredential.aphMappers = null;
+                legacyCredential.paCred = null;
+                legacyCredential.palgSupportedAlgs = null;
+                legacyCredential.dwCredFormat = 0u;
+                legacyCredential.dwVersion = 4u;
+                legacyCredential.grbitEnabledProtocols = protocols;
+                legacyCredential.dwFlags = flags;
+                legacyCredential.dwMinimumCipherStrength = minimumStrength;
                 if (certContext != IntPtr.Zero) {
                     certificate = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
                     certificates = &certificate;
                     if (certificate != null) {
-                        legacyCredential.K = 1u;
-                        legacyCredential.b = certificates;
+                        legacyCredential.cCreds = 1u;
+                        legacyCredential.paCred = certificates;
                     }
                 }
                 uint[] algorithmIds = null;
@@ -755,12 +755,12 @@ namespace Certificates {
                         }
                     }
                     algorithmIds = (uint[]) ids.ToArray(typeof(uint));
-                    legacyCredential.C = (uint) algorithmIds.Length;
+                    legacyCredential.cSupportedAlgs = (uint) algorithmIds.Length;
                 }
                 // The algorithm array is pinned only for the duration of the acquire call. A null
                 // array leaves B null and C at 0.
                 fixed (uint* algorithms = algorithmIds) {
-                    legacyCredential.B = algorithms;
+                    legacyCredential.palgSupportedAlgs = algorithms;
                     status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&legacyCredential), 0u, 0u, handle, (void*) (&expiry));
                 }
             }
