@@ -257,11 +257,11 @@ namespace CloudStorage {
 		public override CertificateChainEntry A(string subject, byte[] certData) {
 			IntPtr context = Certificates.CertificateUtils.FindMatchingCertificate(store, subject, certData != null && certData.Length > 0 ? certData : null, false);
 			if (context == IntPtr.Zero) return null;
-			try { return new CertificateChainEntry(new CertEntry(Certificates.CertificateUtils.H(context))); } finally { WinSSL.CertFreeCertificateContext(context); }
+			try { return new CertificateChainEntry(new CertEntry(Certificates.CertificateUtils.GetEncoded(context))); } finally { WinSSL.CertFreeCertificateContext(context); }
 		}
 		public override void Q(CertificateManager manager) {
 			foreach (IntPtr context in Contexts()) {
-				var entry = new CertEntry(Certificates.CertificateUtils.H(context));
+				var entry = new CertEntry(Certificates.CertificateUtils.GetEncoded(context));
 				int size = 0;
 				bool hasKey = WinSSL.CertGetCertificateContextProperty(context, 2, IntPtr.Zero, ref size);
 				manager.WriteCertListEntry(entry.q(), entry.U(), entry.T(), entry.H(), hasKey);

@@ -104,19 +104,19 @@ namespace Certificates {
 	/// <summary>Text of Windows error codes.</summary>
 	internal static class ErrorText {
 		/// <summary>The system's message for an error code.</summary>
-		public static string A(int code) { return new System.ComponentModel.Win32Exception(code).Message + " (0x" + code.ToString("X8") + ")"; }
+		public static string MessageFor(int code) { return new System.ComponentModel.Win32Exception(code).Message + " (0x" + code.ToString("X8") + ")"; }
 		/// <summary>The calling thread's last Windows error.</summary>
-		public static int y() { return Marshal.GetLastWin32Error(); }
+		public static int LastError() { return Marshal.GetLastWin32Error(); }
 		/// <summary>The message of the last Windows error.</summary>
-		public static string P() { return A(y()); }
+		public static string LastErrorMessage() { return MessageFor(LastError()); }
 	}
 
 	/// <summary>Native memory and time helpers.</summary>
 	internal static unsafe class NativeUtil {
 		/// <summary>Copies count bytes from source to target.</summary>
-		public static void b(byte* target, byte* source, int count) { Buffer.MemoryCopy(source, target, count, count); }
+		public static void Copy(byte* target, byte* source, int count) { Buffer.MemoryCopy(source, target, count, count); }
 		/// <summary>A FILETIME (UTC) as local time text: {0} day, {1} month abbreviation, {2} year, {3}-{5} time.</summary>
-		public static string d(FILETIME time, string format) {
+		public static string FormatLocalTime(FILETIME time, string format) {
 			DateTime t = DateTime.FromFileTimeUtc(((long)(uint)time.dwHighDateTime << 32) | (uint)time.dwLowDateTime).ToLocalTime();
 			return string.Format(format, t.Day, System.Globalization.CultureInfo.GetCultureInfo("en-US").DateTimeFormat.GetAbbreviatedMonthName(t.Month), t.Year, t.Hour, t.Minute, t.Second);
 		}
@@ -124,7 +124,7 @@ namespace Certificates {
 
 	internal sealed partial class CertificateUtils {
 		/// <summary>The DER encoding of a certificate context.</summary>
-		internal static unsafe byte[] H(nint certContext) {
+		internal static unsafe byte[] GetEncoded(nint certContext) {
 			CERT_CONTEXT* context = (CERT_CONTEXT*)(void*)(IntPtr)certContext;
 			byte[] result = new byte[(*context).cbCertEncoded];
 			Marshal.Copy((IntPtr)(*context).pbCertEncoded, result, 0, result.Length);

@@ -93,7 +93,7 @@ namespace Certificates {
             }
             // The date is rendered with two-digit day, then month, then four-digit year and a
             // 24-hour time. For example, a day of 5 and a year of 2030 come out as "05-…-2030".
-            return NativeUtil.d((*(*context).pCertInfo).NotBefore, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
+            return NativeUtil.FormatLocalTime((*(*context).pCertInfo).NotBefore, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
         }
 
         internal static unsafe string GetNotAfter(nint certContext) {
@@ -101,13 +101,13 @@ namespace Certificates {
             if (context == null || (*context).pCertInfo == null) {
                 return "";
             }
-            return NativeUtil.d((*(*context).pCertInfo).NotAfter, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
+            return NativeUtil.FormatLocalTime((*(*context).pCertInfo).NotAfter, "{0:D2}-{1}-{2:D4} {3:D2}:{4:D2}:{5:D2}");
         }
 
         internal static unsafe void AddCertificateToStore(nint store, nint certContext, int disposition) {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) certContext;
             if (!CertApi.CertAddCertificateContextToStore(store, context, disposition, null)) {
-                throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store: " + ErrorText.A(ErrorText.y()));
+                throw new nsoftware.Sys.Internal.Public.NSSystemException("Can't add certificate to store: " + ErrorText.MessageFor(ErrorText.LastError()));
             }
         }
 
@@ -438,7 +438,7 @@ namespace Certificates {
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* previous = null;
                 System.Security.Cryptography.HashAlgorithm sha256 = System.Security.Cryptography.HashAlgorithm.Create("SHA256");
                 while ((context = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
-                    byte[] hash = sha256.ComputeHash(H((IntPtr) (void*) context));
+                    byte[] hash = sha256.ComputeHash(GetEncoded((IntPtr) (void*) context));
                     int matched = 0;
                     // Counts matching leading bytes. Only a full match of all 32 bytes stops the
                     // scan.
@@ -463,7 +463,7 @@ namespace Certificates {
             fixed (byte* target = result) {
                 // Copies the public key bytes into a managed array of exactly cbData bytes. A zero
                 // length yields an empty array.
-                NativeUtil.b(target, keyInfo.PublicKey.pbData, result.Length);
+                NativeUtil.Copy(target, keyInfo.PublicKey.pbData, result.Length);
             }
             return result;
         }
@@ -471,7 +471,7 @@ namespace Certificates {
         internal static unsafe byte[] GetAlgorithmParametersBytes(nsoftware.Sys.Internal.Public.CERT_PUBLIC_KEY_INFO keyInfo) {
             byte[] result = new byte[keyInfo.Algorithm.Parameters.cbData];
             fixed (byte* target = result) {
-                NativeUtil.b(target, (byte*) (void*) (IntPtr) keyInfo.Algorithm.Parameters.pbData, result.Length);
+                NativeUtil.Copy(target, (byte*) (void*) (IntPtr) keyInfo.Algorithm.Parameters.pbData, result.Length);
             }
             return result;
         }
@@ -496,7 +496,7 @@ namespace Certificates {
             nsoftware.Sys.Internal.Public.CRYPT_BLOB blob = (*extension).Value;
             byte[] result = new byte[blob.cbData];
             fixed (byte* target = result) {
-                NativeUtil.b(target, (byte*) (void*) (IntPtr) blob.pbData, blob.cbData);
+                NativeUtil.Copy(target, (byte*) (void*) (IntPtr) blob.pbData, blob.cbData);
             }
             return result;
         }
@@ -575,7 +575,7 @@ namespace Certificates {
                 store = nsoftware.Sys.Internal.Public.WinSSL.CertOpenStore(5, 65537, IntPtr.Zero, 0, blob);
             }
             if (store == IntPtr.Zero) {
-                string message = "Cannot open P7B certificate store: " + ErrorText.P();
+                string message = "Cannot open P7B certificate store: " + ErrorText.LastErrorMessage();
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return store;
@@ -617,7 +617,7 @@ namespace Certificates {
                 }
             }
             if (store == IntPtr.Zero) {
-                string message = "Cannot open certificate store: " + ErrorText.P();
+                string message = "Cannot open certificate store: " + ErrorText.LastErrorMessage();
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return store;
@@ -642,7 +642,7 @@ namespace Certificates {
                     }
                 }
                 if (store == IntPtr.Zero) {
-                    string message = "Cannot open certificate store: " + ErrorText.P();
+                    string message = "Cannot open certificate store: " + ErrorText.LastErrorMessage();
                     throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
                 }
                 return store;
@@ -771,7 +771,7 @@ namespace Certificates {
                     nsoftware.Sys.Internal.Public.SecurityBase.FreeCredentialsHandle(handle);
                     handle = null;
                 }
-                string message = "Could not acquire security credentials: " + ErrorText.A(status);
+                string message = "Could not acquire security credentials: " + ErrorText.MessageFor(status);
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return handle;
@@ -1025,25 +1025,25 @@ namespace Certificates {
                         descriptor.cBuffers = 1u;
                         uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptImportKey(provider, IntPtr.Zero, "PKCS8_PRIVATEKEY", &descriptor, ref key, keyData, keyLength, (int) flags);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not import key: " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not import key: " + ErrorText.MessageFor((int) status));
                         }
                         // The properties must be set before NCryptFinalizeKey. After finalization
                         // they can no longer be changed in the same way.
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptSetProperty.Invoke(key, "Export Policy", BitConverter.GetBytes(exportPolicy), 4, 2147483648u);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set export policy property : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set export policy property : " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptSetProperty.Invoke(key, "Key Usage", BitConverter.GetBytes(keyUsage), 4, 2147483648u);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set key usage property : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not set key usage property : " + ErrorText.MessageFor((int) status));
                         }
                         status = nsoftware.Sys.Internal.Public.WinSSL.NCryptFinalizeKey(key, 0);
                         if (status != 0u) {
-                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not finalize the key : " + ErrorText.A((int) status));
+                            throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not finalize the key : " + ErrorText.MessageFor((int) status));
                         }
                     }
                 }
@@ -1062,11 +1062,11 @@ namespace Certificates {
             try {
                 uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenKey(provider, ref key, keyName, 0, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.MessageFor((int) status));
                 }
                 // Export uses a fixed 12000-byte buffer. Only the first length bytes written by
                 // the provider are returned.
@@ -1074,7 +1074,7 @@ namespace Certificates {
                 int length = 0;
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptExportKey.Invoke(key, IntPtr.Zero, "PKCS8_PRIVATEKEY", IntPtr.Zero, buffer, buffer.Length, out length, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not export key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not export key: " + ErrorText.MessageFor((int) status));
                 }
                 byte[] result = new byte[length];
                 Array.Copy(buffer, 0, result, 0, length);
@@ -1092,15 +1092,15 @@ namespace Certificates {
             try {
                 uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open storage provider: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenKey(provider, ref key, keyName, 0, (int) flags);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not open key: " + ErrorText.MessageFor((int) status));
                 }
                 status = nsoftware.Sys.Internal.Public.WinSSL.NCryptDeleteKey(key, 0);
                 if (status != 0u) {
-                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not delete key: " + ErrorText.A((int) status));
+                    throw new nsoftware.Sys.Internal.Public.NSSystemException("Could not delete key: " + ErrorText.MessageFor((int) status));
                 }
                 key = IntPtr.Zero;
             }
@@ -1118,7 +1118,7 @@ namespace Certificates {
             nint provider = IntPtr.Zero;
             uint status = nsoftware.Sys.Internal.Public.WinSSL.NCryptOpenStorageProvider(ref provider, "Microsoft Software Key Storage Provider");
             if (status != 0u) {
-                string message = "Could not open storage provider: " + ErrorText.A((int) status);
+                string message = "Could not open storage provider: " + ErrorText.MessageFor((int) status);
                 throw new nsoftware.Sys.Internal.Public.NSSystemException(message);
             }
             return provider;

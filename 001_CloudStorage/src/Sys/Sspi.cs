@@ -303,7 +303,7 @@ namespace nsoftware.Sys.Internal.Public {
 		public static SecHandle AcquireCredentials(int protocols, bool client, bool verify, bool wantCertificate, int storeType, string certificateName, string store, IntPtr certContext, SecHandle handle) {
 			return Certificates.CertificateUtils.AcquireCredentials(protocols, client, verify, wantCertificate, storeType, certificateName, store, certContext, handle);
 		}
-		public static byte[] GetDEREncoded(IntPtr certContext) { return Certificates.CertificateUtils.H(certContext); }
+		public static byte[] GetDEREncoded(IntPtr certContext) { return Certificates.CertificateUtils.GetEncoded(certContext); }
 		public static string GetSubject(IntPtr certContext) { return Certificates.CertificateUtils.GetSubjectName(certContext); }
 		public static string GetIssuer(IntPtr certContext) { return Certificates.CertificateUtils.GetIssuerName(certContext); }
 		// CNG key storage (CertificateManager's key containers).
