@@ -61,40 +61,40 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The handle the store knows the entry by.</summary>
-		public object n() { return this; }
+		public object Handle() { return this; }
 		/// <summary>True when the entry is a key without a certificate.</summary>
-		public bool fJ() { return keyOnly; }
+		public bool IsKeyOnly() { return keyOnly; }
 		/// <summary>The DER encoding.</summary>
-		public byte[] q() { return der; }
-		public void M(string name) { friendlyName = name ?? ""; }
+		public byte[] Encoded() { return der; }
+		public void SetFriendlyName(string name) { friendlyName = name ?? ""; }
 		public string FriendlyName() { return friendlyName; }
 		public PublicKeyInfo PublicKey() { return publicKey; }
 
 		/// <summary>The subject, most specific part first ("CN=host, O=org, C=US").</summary>
-		public string U() { return NameText(subject, true); }
+		public string SubjectName() { return NameText(subject, true); }
 		/// <summary>The subject in encoding order.</summary>
-		public string J() { return NameText(subject, false); }
+		public string SubjectInOrder() { return NameText(subject, false); }
 		/// <summary>The issuer, most specific part first.</summary>
-		public string T() { return NameText(issuer, true); }
-		public string Y() { return NameText(issuer, true); }
+		public string IssuerName() { return NameText(issuer, true); }
+		public string IssuerText() { return NameText(issuer, true); }
 		/// <summary>The issuer in encoding order.</summary>
-		public string C() { return NameText(issuer, false); }
+		public string IssuerInOrder() { return NameText(issuer, false); }
 		public byte[] SubjectDer() { return subject == null ? Constants.j : subject.Der; }
 		public byte[] IssuerDer() { return issuer == null ? Constants.j : issuer.Der; }
 		/// <summary>The start of the validity period (local time, dd-MMM-yyyy HH:mm:ss).</summary>
-		public string D() { return keyOnly || der.Length == 0 ? "" : DateText(notBefore); }
+		public string NotBeforeText() { return keyOnly || der.Length == 0 ? "" : DateText(notBefore); }
 		/// <summary>The end of the validity period.</summary>
-		public string r() { return keyOnly || der.Length == 0 ? "" : DateText(notAfter); }
+		public string NotAfterText() { return keyOnly || der.Length == 0 ? "" : DateText(notAfter); }
 		public DateTime NotBefore() { return notBefore; }
 		public DateTime NotAfter() { return notAfter; }
 		/// <summary>The serial number in hex.</summary>
-		public string H() { return StringUtil2.ToHex(serial).ToUpperInvariant(); }
+		public string SerialHex() { return StringUtil2.ToHex(serial).ToUpperInvariant(); }
 		public byte[] Serial() { return serial; }
 		/// <summary>The version ("1", "2", "3").</summary>
-		public string o() { return der.Length == 0 ? "" : (version + 1).ToString(); }
-		public ObjectList e() { return extensions; }
+		public string VersionText() { return der.Length == 0 ? "" : (version + 1).ToString(); }
+		public ObjectList Extensions() { return extensions; }
 		/// <summary>The key algorithm name.</summary>
-		public string W() {
+		public string KeyAlgorithm() {
 			switch (keyAlgOid) {
 			case "1.2.840.113549.1.1.1": return "RSA_RSA";
 			case "1.2.840.10040.4.1": return "X957_DSA";
@@ -104,14 +104,14 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>The key size in bits.</summary>
-		public int I() { return publicKey == null ? 0 : publicKey.KeyBits(); }
+		public int KeySize() { return publicKey == null ? 0 : publicKey.KeyBits(); }
 		/// <summary>The signature algorithm name.</summary>
-		public string x() { return SignatureName(sigAlgOid); }
+		public string SignatureAlgorithm() { return SignatureName(sigAlgOid); }
 		public string SignatureOid() { return sigAlgOid; }
 		/// <summary>The hash algorithm of the signature.</summary>
-		public string a() { return HashOf(sigAlgOid); }
+		public string SignatureHash() { return HashOf(sigAlgOid); }
 		/// <summary>The key usage names.</summary>
-		public string v() {
+		public string KeyUsageText() {
 			foreach (CertExtension ext in extensions) {
 				if (ext.GetName() != "2.5.29.15") continue;
 				var bits = new KeyUsageBitString();
@@ -121,7 +121,7 @@ namespace CloudStorage {
 			return "";
 		}
 		/// <summary>The SHA-1 hash of the issuer's name (hex).</summary>
-		public string Z() { return StringUtil2.ToHex(StringUtil2.p(7, IssuerDer())).ToUpperInvariant(); }
+		public string IssuerNameHash() { return StringUtil2.ToHex(StringUtil2.p(7, IssuerDer())).ToUpperInvariant(); }
 		/// <summary>The SHA-1 thumbprint of the encoding (hex).</summary>
 		public string Thumbprint() { return StringUtil2.ToHex(StringUtil2.p(7, der)).ToUpperInvariant(); }
 

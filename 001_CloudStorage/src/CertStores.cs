@@ -41,7 +41,7 @@ namespace CloudStorage {
 				c.M(certData, "");
 				c.S("*");
 				CertEntry given = c.Selected();
-				foreach (CertEntry e in container.Entries()) if (given != null && StringUtil2.mg(e.q(), given.q())) return e;
+				foreach (CertEntry e in container.Entries()) if (given != null && StringUtil2.mg(e.Encoded(), given.Encoded())) return e;
 				return given;
 			}
 			if (!open) return null;
@@ -114,8 +114,8 @@ namespace CloudStorage {
 		public virtual byte[] wO(string exportPassword) {
 			var collection = new X509Certificate2Collection();
 			foreach (CertEntry e in container.Entries()) {
-				if (e.fJ()) continue;
-				var cert = new X509Certificate2(e.q());
+				if (e.IsKeyOnly()) continue;
+				var cert = new X509Certificate2(e.Encoded());
 				if (e.PrivateKey != null && e.PrivateKey.Rsa.HasValue) {
 					var rsa = new RSACryptoServiceProvider();
 					rsa.ImportParameters(e.PrivateKey.Rsa.Value);
@@ -166,8 +166,8 @@ namespace CloudStorage {
 			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
 			CertEntry entry = added.Selected();
 			X509Certificate2 cert = entry.PrivateKey != null && entry.PrivateKey.Rsa.HasValue
-				? new X509Certificate2(ChainValidator.Pfx(entry.q(), entry.PrivateKey, ""), "", X509KeyStorageFlags.PersistKeySet | X509KeyStorageFlags.Exportable)
-				: new X509Certificate2(entry.q());
+				? new X509Certificate2(ChainValidator.Pfx(entry.Encoded(), entry.PrivateKey, ""), "", X509KeyStorageFlags.PersistKeySet | X509KeyStorageFlags.Exportable)
+				: new X509Certificate2(entry.Encoded());
 			var store = SystemStore();
 			store.Open(OpenFlags.ReadWrite);
 			try { store.Add(cert); } finally { store.Close(); }

@@ -242,7 +242,7 @@ namespace CloudStorage {
 		{
 			if (this.entry != null)
 			{
-				certStore.wk(this.entry.n());
+				certStore.wk(this.entry.Handle());
 			}
 		}
 		public ICertStore GetStore()
@@ -448,7 +448,7 @@ namespace CloudStorage {
 			{
 				try
 				{
-					return certStore.wu(this.entry.n());
+					return certStore.wu(this.entry.Handle());
 				}
 				catch (Exception ex)
 				{
@@ -504,7 +504,7 @@ namespace CloudStorage {
 				byte[] raw = GetRawBytes();
 
 				string xml = "";
-				if (this.entry.fJ() || GetSubjectName() == "")
+				if (this.entry.IsKeyOnly() || GetSubjectName() == "")
 				{
 					if (includePrivateKey) xml = GetPrivateKeyXml();
 					if (ByteArrayHelper.pR(xml)) xml = GetPublicKeyXml();
@@ -527,7 +527,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.q();
+				return this.entry.Encoded();
 			}
 		}
 
@@ -621,7 +621,7 @@ namespace CloudStorage {
 		{
 			if (extensions == null && this.entry != null)
 			{
-				extensions = this.entry.e();
+				extensions = this.entry.Extensions();
 			}
 			return extensions;
 		}
@@ -698,7 +698,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.Y();
+				return this.entry.IssuerText();
 			}
 		}
 		public string GetNotBefore()
@@ -709,7 +709,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.D();
+				return this.entry.NotBeforeText();
 			}
 		}
 		public string GetNotAfter()
@@ -720,7 +720,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.r();
+				return this.entry.NotAfterText();
 			}
 		}
 
@@ -752,9 +752,9 @@ namespace CloudStorage {
 			{
 				if (dnFormat == 1)
 				{
-					return this.entry.J();
+					return this.entry.SubjectInOrder();
 				}
-				return this.entry.U();
+				return this.entry.SubjectName();
 			}
 		}
 		public string GetIssuerName()
@@ -767,9 +767,9 @@ namespace CloudStorage {
 			{
 				if (dnFormat == 1)
 				{
-					return this.entry.C();
+					return this.entry.IssuerInOrder();
 				}
-				return this.entry.T();
+				return this.entry.IssuerName();
 			}
 		}
 		public string GetContainerName()
@@ -780,7 +780,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wd(this.entry.n());
+				return certStore.wd(this.entry.Handle());
 			}
 		}
 		public bool HasPrivateKey()
@@ -791,7 +791,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wG(this.entry.n());
+				return certStore.wG(this.entry.Handle());
 			}
 		}
 
@@ -812,7 +812,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wy(this.entry.n());
+				return certStore.wy(this.entry.Handle());
 			}
 		}
 		public string GetPublicKeyBlob()
@@ -904,7 +904,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.W();
+				return this.entry.KeyAlgorithm();
 			}
 		}
 
@@ -916,7 +916,7 @@ namespace CloudStorage {
 			}
 			if (this.entry != null)
 			{
-				this.entry.M(name);
+				this.entry.SetFriendlyName(name);
 			}
 		}
 
@@ -928,7 +928,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.I();
+				return this.entry.KeySize();
 			}
 		}
 		public string GetSignatureAlgorithm()
@@ -939,7 +939,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.x();
+				return this.entry.SignatureAlgorithm();
 			}
 		}
 		public string GetHashAlgorithm()
@@ -950,21 +950,21 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.a();
+				return this.entry.SignatureHash();
 			}
 		}
 
 		public string GetSerialHex()
 		{
-			return this.entry.H();
+			return this.entry.SerialHex();
 		}
 		public string GetVersionText()
 		{
-			return this.entry.o();
+			return this.entry.VersionText();
 		}
 		public string GetKeyUsageText()
 		{
-			return this.entry.v();
+			return this.entry.KeyUsageText();
 		}
 
 		public string GetKeyUsageNames()
@@ -1036,7 +1036,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return this.entry.Z();
+				return this.entry.IssuerNameHash();
 			}
 		}
 
@@ -1048,7 +1048,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wA(this.entry.n());
+				return certStore.wA(this.entry.Handle());
 			}
 		}
 		public PublicKeyInfo GetPublicKey()
@@ -1199,7 +1199,7 @@ namespace CloudStorage {
 
 		public bool HasKeyMaterial()
 		{
-			return this.entry != null && this.entry.fJ();
+			return this.entry != null && this.entry.IsKeyOnly();
 		}
 
 		public string GetSubjectCommonName()

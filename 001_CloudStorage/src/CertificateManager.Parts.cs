@@ -85,8 +85,8 @@ namespace CloudStorage {
 	internal sealed class CertificateChainEntry {
 		private readonly CertEntry entry;
 		public CertificateChainEntry(CertEntry entry) { this.entry = entry; }
-		public string T() { return entry.U(); }
-		public byte[] U() { return entry.q(); }
+		public string T() { return entry.SubjectName(); }
+		public byte[] U() { return entry.Encoded(); }
 	}
 
 	/// <summary>Parsed certificate data (PFX, PEM, DER, P7B) with its keys, and a list of named keys.</summary>
@@ -99,8 +99,8 @@ namespace CloudStorage {
 		/// <summary>A container over a store's certificate (the one of the entry).</summary>
 		public CertificateContainer() { }
 		internal CertificateContainer(CertEntry entry, int storeType) {
-			data = entry.q();
-			container.M(StringUtil2.GetBytes(ChainValidator.CertificatePem(entry.q())), "");
+			data = entry.Encoded();
+			container.M(StringUtil2.GetBytes(ChainValidator.CertificatePem(entry.Encoded())), "");
 			container.S("*");
 			if (container.Selected() != null) container.Selected().PrivateKey = entry.PrivateKey;
 			type = storeType;
@@ -114,7 +114,7 @@ namespace CloudStorage {
 				var p7 = new Pkcs7CertStore();
 				p7.G(12, data, "");
 				var pem = new StringBuilder();
-				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.q()));
+				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.Encoded()));
 				container.M(StringUtil2.GetBytes(pem.ToString()), "");
 				type = 12;
 			} else {
@@ -134,7 +134,7 @@ namespace CloudStorage {
 		/// <summary>A description of the content (for the log).</summary>
 		public string fs() {
 			var sb = new StringBuilder("Certificate data: " + ChainValidator.QC(type) + ", " + container.Entries().Count + " certificate(s)");
-			foreach (CertEntry e in container.Entries()) if (!e.fJ()) sb.Append("\r\n\t").Append(e.U()).Append(e.PrivateKey != null ? " (with private key)" : "");
+			foreach (CertEntry e in container.Entries()) if (!e.IsKeyOnly()) sb.Append("\r\n\t").Append(e.SubjectName()).Append(e.PrivateKey != null ? " (with private key)" : "");
 			return sb.ToString();
 		}
 		/// <summary>The store type of the data (PFX 3, PEM with key 7, certificate 9, P7B 12; files 2, 6, 8, 11).</summary>
@@ -153,7 +153,7 @@ namespace CloudStorage {
 		/// <summary>The data as given (PFX or PEM with the key).</summary>
 		public byte[] T() { return data; }
 		/// <summary>The selected certificate's encoding.</summary>
-		public byte[] I() { return Selected() == null ? Constants.j : Selected().q(); }
+		public byte[] I() { return Selected() == null ? Constants.j : Selected().Encoded(); }
 
 		// ---- named keys ----
 		/// <summary>The key of a name, or null.</summary>
@@ -175,7 +175,7 @@ namespace CloudStorage {
 		/// <summary>The certificate of a subject (or of the encoded certificate), or null.</summary>
 		public virtual CertificateChainEntry A(string subject, byte[] certData) {
 			CertEntry e = yy(subject, certData);
-			return e == null || e.fJ() ? null : new CertificateChainEntry(e);
+			return e == null || e.IsKeyOnly() ? null : new CertificateChainEntry(e);
 		}
 		/// <summary>Signs a certificate request with the store's own API; managed stores have none (the caller signs it itself).</summary>
 		public virtual string A(byte[] request, int serial, int validityOffset, int validityDays, string signatureAlgorithm) {
@@ -184,7 +184,7 @@ namespace CloudStorage {
 		/// <summary>Lists the store's certificates to the manager.</summary>
 		public virtual void Q(CertificateManager manager) {
 			foreach (CertEntry e in Entries())
-				if (!e.fJ()) manager.WriteCertListEntry(e.q(), e.U(), e.T(), e.H(), e.PrivateKey != null);
+				if (!e.IsKeyOnly()) manager.WriteCertListEntry(e.Encoded(), e.SubjectName(), e.IssuerName(), e.SerialHex(), e.PrivateKey != null);
 		}
 		/// <summary>The store as PFX data.</summary>
 		public virtual byte[] X(string exportPassword) { return wO(exportPassword); }
@@ -200,13 +200,13 @@ namespace CloudStorage {
 			added.p(certData, dataPassword);
 			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
 			CertEntry entry = added.Selected();
-			foreach (CertEntry e in Entries()) if (!e.fJ() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.mg(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
+			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.mg(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
 			Entries().Add(entry);
 			string file = StringUtil2.Vm(storeData).Trim();
 			if (storeType == 6 && file.Length > 0) {
 				var pem = new StringBuilder();
 				foreach (CertEntry e in Entries()) {
-					if (!e.fJ()) pem.Append(ChainValidator.CertificatePem(e.q()));
+					if (!e.IsKeyOnly()) pem.Append(ChainValidator.CertificatePem(e.Encoded()));
 					if (e.PrivateKey != null) pem.Append(ChainValidator.eS(e.PrivateKey, ""));
 				}
 				File.WriteAllText(file, pem.ToString());
@@ -221,7 +221,7 @@ namespace CloudStorage {
 	/// <summary>PKCS#7 (P7B) certificates (store types 11, 12); n gives the first one's encoding.</summary>
 	internal sealed class Pkcs7CertStore : StoreHelper {
 		public byte[] n() {
-			foreach (CertEntry e in Entries()) if (!e.fJ()) return e.q();
+			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly()) return e.Encoded();
 			throw new ApiException(271, "No certificate in the PKCS#7 data.");
 		}
 	}
@@ -264,7 +264,7 @@ namespace CloudStorage {
 				var entry = new CertEntry(Certificates.CertificateUtils.GetEncoded(context));
 				int size = 0;
 				bool hasKey = WinSSL.CertGetCertificateContextProperty(context, 2, IntPtr.Zero, ref size);
-				manager.WriteCertListEntry(entry.q(), entry.U(), entry.T(), entry.H(), hasKey);
+				manager.WriteCertListEntry(entry.Encoded(), entry.SubjectName(), entry.IssuerName(), entry.SerialHex(), hasKey);
 			}
 		}
 		public override byte[] X(string exportPassword) {
@@ -294,7 +294,7 @@ namespace CloudStorage {
 			var container = new CertificateContainer();
 			container.p(pem, "");
 			container.T(subject);
-			f(ChainValidator.Pfx(container.Selected().q(), container.Selected().PrivateKey, ""), subject, "", action);
+			f(ChainValidator.Pfx(container.Selected().Encoded(), container.Selected().PrivateKey, ""), subject, "", action);
 		}
 		/// <summary>Imports an encoded certificate.</summary>
 		public void m(byte[] der, int action) {

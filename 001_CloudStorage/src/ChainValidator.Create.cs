@@ -365,14 +365,14 @@ namespace CloudStorage {
 			case "PEM": {
 				var pem = new StringBuilder();
 				if (comment.Length > 0) pem.Append(comment).Append("\r\n");
-				pem.Append(CertificatePem(entry.q()));
+				pem.Append(CertificatePem(entry.Encoded()));
 				if (key != null) pem.Append(eS(key, ""));
 				return StringUtil2.GetBytes(pem.ToString());
 			}
-			case "DER": case "CER": return StringUtil2.W(entry.q());
-			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.q() });
+			case "DER": case "CER": return StringUtil2.W(entry.Encoded());
+			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.Encoded() });
 			case "PFX": case "PKCS12":
-				return Pfx(entry.q(), key, password);
+				return Pfx(entry.Encoded(), key, password);
 			case "JWK": {
 				RsaPublicKey rsa = entry.PublicKey() as RsaPublicKey;
 				if (rsa == null) throw new ApiException(292, "JWK export needs an RSA key.");
@@ -426,7 +426,7 @@ namespace CloudStorage {
 						CertEntry hit = store.sz(search) ?? store.yy(search, null);
 						if (hit == null) continue;
 						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;
-						return new CertificateHandle(type, name, "", hit.U());
+						return new CertificateHandle(type, name, "", hit.SubjectName());
 					} catch (ApiException) {
 					} finally { store.AP(); }
 				}

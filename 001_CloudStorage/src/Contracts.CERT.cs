@@ -43,7 +43,7 @@ namespace CloudStorage {
 		public CertificateHandle(string encoded) : this(7, encoded, "", "*") { }
 		/// <summary>A certificate from its DER (or PEM) bytes.</summary>
 		public CertificateHandle(byte[] encoded) : this(9, encoded, "", "*") { }
-		private CertificateHandle(CertEntry entry) { this.entry = entry; storeType = 9; store = entry.q(); subject = entry.U(); }
+		private CertificateHandle(CertEntry entry) { this.entry = entry; storeType = 9; store = entry.Encoded(); subject = entry.SubjectName(); }
 
 		internal CertEntry Entry() { return entry; }
 		/// <summary>Every certificate of the store.</summary>
@@ -63,10 +63,10 @@ namespace CloudStorage {
 		/// <summary>The store password.</summary>
 		public string T() { return password; }
 		/// <summary>The subject ("CN=host, O=org").</summary>
-		public string po() { return entry == null ? subject : entry.U(); }
+		public string po() { return entry == null ? subject : entry.SubjectName(); }
 		public string GetSubject() { return po(); }
 		/// <summary>The issuer.</summary>
-		public string ph() { return entry == null ? "" : entry.T(); }
+		public string ph() { return entry == null ? "" : entry.IssuerName(); }
 		/// <summary>The subject alternative names ("a, b").</summary>
 		public string pR() { return GetSubjectAltNames(); }
 		public string GetSubjectAltNames() {
@@ -79,19 +79,19 @@ namespace CloudStorage {
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>The DER encoding.</summary>
-		public byte[] pj() { return entry == null ? Constants.j : entry.q(); }
+		public byte[] pj() { return entry == null ? Constants.j : entry.Encoded(); }
 		public byte[] pv() { return pj(); }
 		/// <summary>0 within the validity period, -1 before it, 1 after it.</summary>
 		public int py() {
 			DateTime now = DateTime.UtcNow;
 			return now < entry.NotBefore() ? -1 : now > entry.NotAfter() ? 1 : 0;
 		}
-		public string NotBefore() { return entry.D(); }
-		public string NotAfter() { return entry.r(); }
+		public string NotBefore() { return entry.NotBeforeText(); }
+		public string NotAfter() { return entry.NotAfterText(); }
 		/// <summary>The signature algorithm's name (RSA_SHA256RSA, ECDSA_SHA256...).</summary>
-		public string va() { return entry == null ? null : entry.x(); }
+		public string va() { return entry == null ? null : entry.SignatureAlgorithm(); }
 		/// <summary>The serial number (hex).</summary>
-		public string vc() { return entry == null ? "" : entry.H(); }
+		public string vc() { return entry == null ? "" : entry.SerialHex(); }
 		/// <summary>The SHA-1 thumbprint (hex).</summary>
 		public string vN() { return entry == null ? "" : entry.Thumbprint(); }
 		/// <summary>True when the certificate has a private key.</summary>
@@ -99,13 +99,13 @@ namespace CloudStorage {
 		public bool pG() { return vh(); }
 		/// <summary>The key type: 1 RSA, 2 DSA, 3 EC, 4 EdDSA.</summary>
 		public int vm() {
-			string name = entry == null ? "" : entry.W();
+			string name = entry == null ? "" : entry.KeyAlgorithm();
 			return name == "RSA_RSA" ? 1 : name == "X957_DSA" ? 2 : name == "IdEcPublicKey" ? 3 : name == "EdDSA" ? 4 : 0;
 		}
 		/// <summary>The thumbprint (SHA-1, hex) of the key.</summary>
 		public string vB() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
 		/// <summary>The key algorithm's name.</summary>
-		public string vG() { return entry == null ? "" : entry.W(); }
+		public string vG() { return entry == null ? "" : entry.KeyAlgorithm(); }
 		/// <summary>The certificate and the others of its store as PKCS#7 (P7B) data.</summary>
 		public byte[] pc() {
 			var certs = new List<byte[]>();
@@ -120,7 +120,7 @@ namespace CloudStorage {
 			CertEntry current = entry;
 			for (int depth = 0; depth < 10 && current != null && !StringUtil2.mg(current.SubjectDer(), current.IssuerDer()); depth++) {
 				CertEntry next = null;
-				foreach (CertEntry c in pool) if (c != current && !c.fJ() && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { next = c; break; }
+				foreach (CertEntry c in pool) if (c != current && !c.IsKeyOnly() && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { next = c; break; }
 				if (next == null) break;
 				chain.Add(new CertificateHandle(next));
 				current = next;
@@ -134,7 +134,7 @@ namespace CloudStorage {
 			Pkcs12ContainerOf(certStore, list);
 			return list.ToArray();
 		}
-		private static void Pkcs12ContainerOf(ICertStore s, List<CertificateHandle> list) { foreach (CertEntry e in s.Entries()) if (!e.fJ()) list.Add(new CertificateHandle(e)); }
+		private static void Pkcs12ContainerOf(ICertStore s, List<CertificateHandle> list) { foreach (CertEntry e in s.Entries()) if (!e.IsKeyOnly()) list.Add(new CertificateHandle(e)); }
 		/// <summary>The CRL distribution points (URLs).</summary>
 		public ObjectList2 pl() {
 			var urls = new ObjectList2();
@@ -215,7 +215,7 @@ namespace CloudStorage {
 		public ObjectList2 pq() {
 			if (extensions == null) {
 				extensions = new ObjectList2();
-				if (entry != null) foreach (CertExtension e in entry.e()) extensions.Add(new CustomExtension(e.GetName(), e.GetValue(), e.IsCritical()));
+				if (entry != null) foreach (CertExtension e in entry.Extensions()) extensions.Add(new CustomExtension(e.GetName(), e.GetValue(), e.IsCritical()));
 			}
 			return extensions;
 		}
@@ -244,7 +244,7 @@ namespace CloudStorage {
 		public void o(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
 
 		private byte[] Extension(string oid) {
-			if (entry != null) foreach (CertExtension e in entry.e()) if (e.GetName() == oid) return e.GetValue();
+			if (entry != null) foreach (CertExtension e in entry.Extensions()) if (e.GetName() == oid) return e.GetValue();
 			return Constants.j;
 		}
 	}

@@ -62,10 +62,10 @@ namespace CloudStorage {
 		public SignedPart n = new SignedPart();
 		public CertRecord(CertEntry entry) {
 			Entry = entry;
-			n.M.R.v.H = CommonName(entry.U());
-			n.R.v.H = CommonName(entry.T());
+			n.M.R.v.H = CommonName(entry.SubjectName());
+			n.R.v.H = CommonName(entry.IssuerName());
 		}
-		public byte[] p() { return Entry.q(); }
+		public byte[] p() { return Entry.Encoded(); }
 		private static string CommonName(string dn) {
 			foreach (string part in dn.Split(new[] { ", " }, StringSplitOptions.None)) if (part.StartsWith("CN=", StringComparison.Ordinal)) return part.Substring(3).Trim('"');
 			return "";
@@ -217,11 +217,11 @@ namespace CloudStorage {
 		/// <summary>Every certificate as a ChainItem.</summary>
 		public ObjectList kD() {
 			var list = new ObjectList();
-			foreach (CertEntry c in certs) if (!c.fJ()) list.Add(Item(c));
+			foreach (CertEntry c in certs) if (!c.IsKeyOnly()) list.Add(Item(c));
 			return list;
 		}
 		/// <summary>The selected certificate (null when none).</summary>
-		public ChainItem q() { return selected == null || selected.fJ() ? null : Item(selected); }
+		public ChainItem q() { return selected == null || selected.IsKeyOnly() ? null : Item(selected); }
 		private static ChainItem Item(CertEntry c) { return new ChainItem { X = new CertBag { X = new CertRecord(c) } }; }
 
 		/// <summary>The certificate whose subject matches: "*"/empty the first, else a full DN, a part ("CN=x") or a CN.</summary>
@@ -229,8 +229,8 @@ namespace CloudStorage {
 			if (certs.Count == 0) return null;
 			if (string.IsNullOrEmpty(subject) || subject == "*") return certs[0];
 			foreach (CertEntry c in certs) {
-				string dn = c.U();
-				if (string.Equals(dn, subject, StringComparison.OrdinalIgnoreCase) || string.Equals(c.J(), subject, StringComparison.OrdinalIgnoreCase)) return c;
+				string dn = c.SubjectName();
+				if (string.Equals(dn, subject, StringComparison.OrdinalIgnoreCase) || string.Equals(c.SubjectInOrder(), subject, StringComparison.OrdinalIgnoreCase)) return c;
 				foreach (string part in dn.Split(new[] { ", " }, StringSplitOptions.None)) {
 					if (string.Equals(part, subject, StringComparison.OrdinalIgnoreCase)) return c;
 					if (part.StartsWith("CN=", StringComparison.Ordinal) && string.Equals(part.Substring(3).Trim('"'), subject, StringComparison.OrdinalIgnoreCase)) return c;

@@ -134,7 +134,7 @@ namespace CloudStorage {
 			var pool = new List<CertEntry>(chain.Entries());
 			var roots = Roots();
 			for (int depth = 0; depth < 16; depth++) {
-				foreach (CertEntry r in roots) if (StringUtil2.mg(r.q(), current.q())) return 0;
+				foreach (CertEntry r in roots) if (StringUtil2.mg(r.Encoded(), current.Encoded())) return 0;
 				CertEntry issuer = null;
 				foreach (CertEntry r in roots) if (StringUtil2.mg(r.SubjectDer(), current.IssuerDer()) && Verifies(current, r)) { issuer = r; break; }
 				if (issuer != null) return strict && depth > 0 && !IsCa(issuer) ? 4 : 0;
@@ -148,12 +148,12 @@ namespace CloudStorage {
 		}
 
 		private static byte[] Extension(CertEntry c, string oid) {
-			foreach (CertExtension e in c.e()) if (e.GetName() == oid) return e.GetValue();
+			foreach (CertExtension e in c.Extensions()) if (e.GetName() == oid) return e.GetValue();
 			return Constants.j;
 		}
 		private static bool IsCa(CertEntry c) {
 			byte[] bc = Extension(c, "2.5.29.19");
-			if (bc.Length == 0) return c.o() != "3";
+			if (bc.Length == 0) return c.VersionText() != "3";
 			Asn1Node seq = new Asn1Node(bc);
 			return seq.ChildCount() > 0 && seq.Child(0).Tag() == 1 && seq.Child(0).ContentFrom(0)[0] != 0;
 		}
