@@ -22,7 +22,7 @@ namespace CloudStorage {
 		protected string password = "";
 		private bool open;
 
-		public virtual void Aj(int type, byte[] data, string storePassword) {
+		public virtual void Open(int type, byte[] data, string storePassword) {
 			storeType = type;
 			storeData = data ?? Constants.j;
 			password = storePassword ?? "";
@@ -35,7 +35,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The entry of a subject, or of the encoded certificate when one is given.</summary>
-		public CertEntry yy(string subject, byte[] certData) {
+		public CertEntry FindEntry(string subject, byte[] certData) {
 			if (certData != null && certData.Length > 0) {
 				var c = new Pkcs12Container();
 				c.M(certData, "");
@@ -48,7 +48,7 @@ namespace CloudStorage {
 			return container.Find(subject);
 		}
 		/// <summary>The entry with a SHA-1 thumbprint.</summary>
-		public CertEntry sz(string thumbprint) {
+		public CertEntry FindByThumbprint(string thumbprint) {
 			string t = (thumbprint ?? "").Replace(":", "").Replace(" ", "");
 			foreach (CertEntry e in container.Entries()) if (string.Equals(e.Thumbprint(), t, StringComparison.OrdinalIgnoreCase)) return e;
 			return null;
@@ -56,32 +56,32 @@ namespace CloudStorage {
 		public List<CertEntry> Entries() { return container.Entries(); }
 		private static CertEntry Of(object handle) { return handle as CertEntry; }
 
-		public PrivateKeyInfo wA(object handle) { CertEntry e = Of(handle); return e == null ? null : e.PrivateKey; }
-		public bool wG(object handle) { return wA(handle) != null; }
+		public PrivateKeyInfo PrivateKeyOf(object handle) { CertEntry e = Of(handle); return e == null ? null : e.PrivateKey; }
+		public bool HasPrivateKey(object handle) { return PrivateKeyOf(handle) != null; }
 		/// <summary>The key container's name (the entry's friendly name).</summary>
-		public string wd(object handle) { CertEntry e = Of(handle); return e == null ? "" : e.FriendlyName(); }
+		public string KeyContainerName(object handle) { CertEntry e = Of(handle); return e == null ? "" : e.FriendlyName(); }
 		/// <summary>The store's attributes.</summary>
-		public Hashtable wh() {
+		public Hashtable Attributes() {
 			var h = new Hashtable();
 			h["StoreType"] = storeType;
 			h["Count"] = container.Entries().Count;
 			return h;
 		}
 		/// <summary>The key algorithm the store knows (-1: take it from the certificate).</summary>
-		public virtual int wi() { return -1; }
+		public virtual int StoreKeyAlgorithm() { return -1; }
 		/// <summary>Closes the store.</summary>
-		public void wj() { open = false; }
+		public void Close() { open = false; }
 		public void Dispose() { container.Entries().Clear(); }
 		/// <summary>Keeps an entry's key with the store (PEM text of the key appended to the data).</summary>
-		public void wk(object handle) {
+		public void KeepKey(object handle) {
 			CertEntry e = Of(handle);
 			if (e == null || e.PrivateKey == null) return;
 			if (!container.Entries().Contains(e)) container.Entries().Add(e);
 		}
 		/// <summary>The native store handle (none: these stores are managed).</summary>
-		public virtual IntPtr wR() { return IntPtr.Zero; }
+		public virtual IntPtr NativeHandle() { return IntPtr.Zero; }
 		/// <summary>The chain of an entry: the entry, then each issuer the store holds.</summary>
-		public Certificate2[] wu(object handle) {
+		public Certificate2[] Chain(object handle) {
 			var chain = new List<Certificate2>();
 			CertEntry e = Of(handle);
 			var seen = new HashSet<CertEntry>();
@@ -95,23 +95,23 @@ namespace CloudStorage {
 			return chain.ToArray();
 		}
 		/// <summary>The private key as PEM text.</summary>
-		public string wy(object handle) {
-			PrivateKeyInfo key = wA(handle);
+		public string PrivateKeyPem(object handle) {
+			PrivateKeyInfo key = PrivateKeyOf(handle);
 			if (key == null) return "";
 			byte[] der = key.Pkcs8.Length > 0 ? key.Pkcs8 : PrivateKeyDer(key.Rsa.Value);
 			return StringUtil2.GetString(StringUtil2.b(der, key.Pkcs8.Length > 0 ? "PRIVATE KEY" : "RSA PRIVATE KEY"));
 		}
 		/// <summary>The public key (SubjectPublicKeyInfo) as PEM text.</summary>
-		public string yd(string subject, byte[] certData) {
-			PublicKeyInfo key = yG(subject, certData);
+		public string PublicKeyPem(string subject, byte[] certData) {
+			PublicKeyInfo key = PublicKeyOf(subject, certData);
 			return key == null ? "" : StringUtil2.GetString(StringUtil2.b(key.Encoded, "PUBLIC KEY"));
 		}
-		public PublicKeyInfo yG(string subject, byte[] certData) {
-			CertEntry e = yy(subject, certData);
+		public PublicKeyInfo PublicKeyOf(string subject, byte[] certData) {
+			CertEntry e = FindEntry(subject, certData);
 			return e == null ? null : e.PublicKey();
 		}
 		/// <summary>The store exported as PFX data protected by a password.</summary>
-		public virtual byte[] wO(string exportPassword) {
+		public virtual byte[] ToPfx(string exportPassword) {
 			var collection = new X509Certificate2Collection();
 			foreach (CertEntry e in container.Entries()) {
 				if (e.IsKeyOnly()) continue;
@@ -153,7 +153,7 @@ namespace CloudStorage {
 	internal sealed class FileCertStore : CertificateStoreHandler {
 		private bool persistKey = true;
 		/// <summary>Whether a PFX key is kept after the store is closed.</summary>
-		public void J(bool value) { persistKey = value; }
+		public void SetPersistKey(bool value) { persistKey = value; }
 		public bool PersistKey() { return persistKey; }
 		protected override void Load() {
 			if (storeType == 0 || storeType == 1) LoadSystemStore(); else base.Load();
@@ -217,9 +217,9 @@ namespace CloudStorage {
 		}
 
 		/// <summary>A stream that collects the certificates of an exported chain.</summary>
-		public static ByteStream v() { return new ChainStream(); }
+		public static ByteStream NewChainStream() { return new ChainStream(); }
 		/// <summary>Writes one encoded certificate to the chain stream.</summary>
-		public static void M(ByteStream stream, byte[] raw) { stream.Write(raw, 0, raw.Length); }
+		public static void WriteCertificate(ByteStream stream, byte[] raw) { stream.Write(raw, 0, raw.Length); }
 
 		private sealed class ChainStream : ByteStream {
 			private readonly MemoryStream data = new MemoryStream();

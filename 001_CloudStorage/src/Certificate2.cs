@@ -20,7 +20,7 @@ namespace CloudStorage {
 		}
 		public void Dispose() {
 			if (certStore != null) {
-				certStore.wj();
+				certStore.Close();
 				certStore.Dispose();
 				certStore = null;
 			}
@@ -175,11 +175,11 @@ namespace CloudStorage {
 			this.CreateStore();
 			if ((Object)thumbprint != null && thumbprint.Length > 0)
 			{
-				this.entry = certStore.sz(thumbprint);
+				this.entry = certStore.FindByThumbprint(thumbprint);
 			}
 			else
 			{
-				this.entry = certStore.yy(subjectName, certData);
+				this.entry = certStore.FindEntry(subjectName, certData);
 			}
 			if (initMyCertStore && type != 0 && !(type == 1))
 			{
@@ -200,13 +200,13 @@ namespace CloudStorage {
 			else if (!UseInternalApi())
 			{
 				certStore = new FileCertStore();
-				((FileCertStore)certStore).J(persistPfxKey);
+				((FileCertStore)certStore).SetPersistKey(persistPfxKey);
 				if (StringUtil.pki)
 				{
 					if (this.storeType == 3 || this.storeType == 2)
 					{
 						SmartCardStore smartCard = new SmartCardStore(loadAnyPfxKey);
-						smartCard.Aj(this.storeType, storeBytes, storeName);
+						smartCard.Open(this.storeType, storeBytes, storeName);
 					}
 				}
 			}
@@ -229,7 +229,7 @@ namespace CloudStorage {
 					throw new ServiceException(271, "Store type not supported.");
 				}
 			}
-			certStore.Aj(this.storeType, storeBytes, storeName);
+			certStore.Open(this.storeType, storeBytes, storeName);
 		}
 		#endregion
 		#region Instance Methods
@@ -242,7 +242,7 @@ namespace CloudStorage {
 		{
 			if (this.entry != null)
 			{
-				certStore.wk(this.entry.Handle());
+				certStore.KeepKey(this.entry.Handle());
 			}
 		}
 		public ICertStore GetStore()
@@ -253,7 +253,7 @@ namespace CloudStorage {
 		/// <summary>Returns a list of certificate store values.</summary>
 		public Hashtable GetStoreAttributes()
 		{
-			return certStore == null ? new Hashtable() : certStore.wh();
+			return certStore == null ? new Hashtable() : certStore.Attributes();
 		}
 
 		public bool CanEdit()
@@ -323,7 +323,7 @@ namespace CloudStorage {
 			{
 				this.CreateStore();
 			}
-			this.entry = certStore.yy(value, encodedCert);
+			this.entry = certStore.FindEntry(value, encodedCert);
 			loaded = true;
 		}
 
@@ -334,7 +334,7 @@ namespace CloudStorage {
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			encodedCert = ByteArrayHelper.b(data);
-			this.entry = certStore.yy(subject, data);
+			this.entry = certStore.FindEntry(subject, data);
 			loaded = true;
 		}
 
@@ -345,7 +345,7 @@ namespace CloudStorage {
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
 			encodedCert = ByteArrayHelper.x(data, offset, length);
-			this.entry = certStore.yy(subject, encodedCert);
+			this.entry = certStore.FindEntry(subject, encodedCert);
 			loaded = true;
 		}
 		public Pkcs12Container ExportPfx()
@@ -358,7 +358,7 @@ namespace CloudStorage {
 					FileCertStore fileStore = (FileCertStore)certStore;
 					try
 					{
-						byte[] data = fileStore.wO(storeName);
+						byte[] data = fileStore.ToPfx(storeName);
 						pfx.M(data, storeName);
 						pfx.S(subject);
 						return pfx;
@@ -374,7 +374,7 @@ namespace CloudStorage {
 					MemoryCertStore memoryStore = (MemoryCertStore)certStore;
 					try
 					{
-						byte[] data = memoryStore.wO(storeName);
+						byte[] data = memoryStore.ToPfx(storeName);
 						pfx.M(data, storeName);
 						pfx.S(subject);
 						return pfx;
@@ -448,7 +448,7 @@ namespace CloudStorage {
 			{
 				try
 				{
-					return certStore.wu(this.entry.Handle());
+					return certStore.Chain(this.entry.Handle());
 				}
 				catch (Exception ex)
 				{
@@ -479,12 +479,12 @@ namespace CloudStorage {
 		public byte[] ExportChainBytes()
 		{
 			Certificate2[] chain = GetChain();
-			ByteStream stream = StoreHelper.v();
+			ByteStream stream = StoreHelper.NewChainStream();
 			for (int index = 0; index < chain.Length; index++)
 			{
 				Certificate2 cert = chain[index];
 				byte[] raw = cert.GetRawBytes();
-				StoreHelper.M(stream, raw);
+				StoreHelper.WriteCertificate(stream, raw);
 			}
 			return stream.p();
 		}
@@ -780,7 +780,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wd(this.entry.Handle());
+				return certStore.KeyContainerName(this.entry.Handle());
 			}
 		}
 		public bool HasPrivateKey()
@@ -791,7 +791,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wG(this.entry.Handle());
+				return certStore.HasPrivateKey(this.entry.Handle());
 			}
 		}
 
@@ -812,7 +812,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wy(this.entry.Handle());
+				return certStore.PrivateKeyPem(this.entry.Handle());
 			}
 		}
 		public string GetPublicKeyBlob()
@@ -823,7 +823,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.yd(subject, encodedCert);
+				return certStore.PublicKeyPem(subject, encodedCert);
 			}
 		}
 
@@ -860,7 +860,7 @@ namespace CloudStorage {
 			{
 				if (keyAlgorithm == -1)
 				{
-					keyAlgorithm = certStore.wi();
+					keyAlgorithm = certStore.StoreKeyAlgorithm();
 					if (keyAlgorithm == -1)
 					{
 						string name = GetKeyAlgorithmName();
@@ -1048,7 +1048,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wA(this.entry.Handle());
+				return certStore.PrivateKeyOf(this.entry.Handle());
 			}
 		}
 		public PublicKeyInfo GetPublicKey()
@@ -1059,7 +1059,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.yG(subject, encodedCert);
+				return certStore.PublicKeyOf(subject, encodedCert);
 			}
 		}
 		public System.IntPtr GetNativeHandle()
@@ -1070,7 +1070,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return certStore.wR();
+				return certStore.NativeHandle();
 			}
 		}
 

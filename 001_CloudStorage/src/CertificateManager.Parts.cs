@@ -170,11 +170,11 @@ namespace CloudStorage {
 	/// <summary>A certificate store as CertificateManager opens (G), searches (A), lists (Q), imports into (y, j) and
 	/// closes (AP) it; the managed stores of CertStores.cs derive from it.</summary>
 	internal abstract class CertificateStoreHandler : ICertStore {
-		public virtual void G(int type, byte[] content, string storePassword) { Aj(type, content, storePassword); }
-		public virtual void AP() { wj(); }
+		public virtual void G(int type, byte[] content, string storePassword) { Open(type, content, storePassword); }
+		public virtual void AP() { Close(); }
 		/// <summary>The certificate of a subject (or of the encoded certificate), or null.</summary>
 		public virtual CertificateChainEntry A(string subject, byte[] certData) {
-			CertEntry e = yy(subject, certData);
+			CertEntry e = FindEntry(subject, certData);
 			return e == null || e.IsKeyOnly() ? null : new CertificateChainEntry(e);
 		}
 		/// <summary>Signs a certificate request with the store's own API; managed stores have none (the caller signs it itself).</summary>
@@ -187,7 +187,7 @@ namespace CloudStorage {
 				if (!e.IsKeyOnly()) manager.WriteCertListEntry(e.Encoded(), e.SubjectName(), e.IssuerName(), e.SerialHex(), e.PrivateKey != null);
 		}
 		/// <summary>The store as PFX data.</summary>
-		public virtual byte[] X(string exportPassword) { return wO(exportPassword); }
+		public virtual byte[] X(string exportPassword) { return ToPfx(exportPassword); }
 		/// <summary>Imports a signed certificate (PEM or DER) into the store, with the key the store holds for it.</summary>
 		public virtual void y(byte[] certificate, string keyPassword, string csp, int keyType) {
 			string text = Encoding.ASCII.GetString(certificate);
@@ -211,7 +211,7 @@ namespace CloudStorage {
 				}
 				File.WriteAllText(file, pem.ToString());
 			} else if (storeType == 2 && file.Length > 0) {
-				File.WriteAllBytes(file, wO(password));
+				File.WriteAllBytes(file, ToPfx(password));
 			} else if (storeType != 3 && storeType != 7) {
 				throw new ApiException(282, "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.");
 			}

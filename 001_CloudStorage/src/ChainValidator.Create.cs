@@ -423,7 +423,7 @@ namespace CloudStorage {
 					var store = new FileCertStore();
 					try {
 						store.G(type, StringUtil2.GetBytes(name), "");
-						CertEntry hit = store.sz(search) ?? store.yy(search, null);
+						CertEntry hit = store.FindByThumbprint(search) ?? store.FindEntry(search, null);
 						if (hit == null) continue;
 						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;
 						return new CertificateHandle(type, name, "", hit.SubjectName());

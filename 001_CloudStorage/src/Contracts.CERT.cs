@@ -33,8 +33,8 @@ namespace CloudStorage {
 			else if (storeType == 2 || storeType == 3) certStore = new SmartCardStore(false);
 			else if (storeType == 20) { LoadPkcs11(); return; }
 			else certStore = new NativeCertStore();
-			certStore.Aj(storeType, this.store, this.password);
-			entry = certStore.yy(this.subject, null);
+			certStore.Open(storeType, this.store, this.password);
+			entry = certStore.FindEntry(this.subject, null);
 			if (entry == null) throw new ApiException(271, "Certificate not found: " + this.subject);
 		}
 		/// <summary>Loads a certificate as the 4-argument form, with options ("UseInternalSecurityAPI=True"): the managed store is used either way.</summary>
@@ -205,7 +205,7 @@ namespace CloudStorage {
 			return s;
 		}
 		/// <summary>Closes the certificate's store.</summary>
-		public void l() { if (certStore != null) certStore.wj(); }
+		public void l() { if (certStore != null) certStore.Close(); }
 		/// <summary>A Windows certificate context (Windows only).</summary>
 		public IntPtr vi() { return GetHandle(); }
 		/// <summary>Whether the extensions may be edited (o) and switching it (C).</summary>
