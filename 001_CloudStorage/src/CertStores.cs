@@ -31,15 +31,15 @@ namespace CloudStorage {
 		}
 		protected virtual void Load() {
 			if (storeType == 10 || storeType == 13 || (storeType >= 14 && storeType <= 23)) throw new ServiceException(271, "Store type not supported.");
-			container.M(storeData, password);
+			container.Load(storeData, password);
 		}
 
 		/// <summary>The entry of a subject, or of the encoded certificate when one is given.</summary>
 		public CertEntry FindEntry(string subject, byte[] certData) {
 			if (certData != null && certData.Length > 0) {
 				var c = new Pkcs12Container();
-				c.M(certData, "");
-				c.S("*");
+				c.Load(certData, "");
+				c.Select("*");
 				CertEntry given = c.Selected();
 				foreach (CertEntry e in container.Entries()) if (given != null && StringUtil2.mg(e.Encoded(), given.Encoded())) return e;
 				return given;
@@ -139,7 +139,7 @@ namespace CloudStorage {
 			var pem = new StringBuilder();
 			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.GetString(StringUtil2.b(cert.RawData, "CERTIFICATE")));
 			store.Close();
-			container.M(StringUtil2.GetBytes(pem.ToString()), "");
+			container.Load(StringUtil2.GetBytes(pem.ToString()), "");
 		}
 
 		/// <summary>An RSAPrivateKey (PKCS#1) encoding.</summary>
@@ -190,7 +190,7 @@ namespace CloudStorage {
 		public SmartCardStore(bool loadAnyKey) { this.loadAnyKey = loadAnyKey; }
 		protected override void Load() {
 			base.Load();
-			if (loadAnyKey) { container.S("*"); container.kR(); }
+			if (loadAnyKey) { container.Select("*"); container.UseAnyKey(); }
 		}
 	}
 
@@ -213,7 +213,7 @@ namespace CloudStorage {
 				if (node.Tag() != 0xa0) continue;
 				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.GetString(StringUtil2.b(node.Child(c).Der, "CERTIFICATE")));
 			}
-			container.M(StringUtil2.GetBytes(pem.ToString()), "");
+			container.Load(StringUtil2.GetBytes(pem.ToString()), "");
 		}
 
 		/// <summary>A stream that collects the certificates of an exported chain.</summary>

@@ -79,10 +79,10 @@ namespace CloudStorage {
 				try
 				{
 					Pkcs12Container container = new Pkcs12Container();
-					container.M(storeData, name);
-					type = container.D();
+					container.Load(storeData, name);
+					type = container.StoreType();
 					
-					if (container.o() && (container.ks().S() || container.ks().o()))
+					if (container.HasKey() && (container.Key().IsEc() || container.Key().IsEdDsa()))
 					{
 						useInternalApi = true;
 					}
@@ -184,9 +184,9 @@ namespace CloudStorage {
 			if (initMyCertStore && type != 0 && !(type == 1))
 			{
 				pfx = new Pkcs12Container();
-				pfx.M(storeData, name);
-				pfx.S(subjectName);
-				if (loadAnyPfxKey) pfx.kR();
+				pfx.Load(storeData, name);
+				pfx.Select(subjectName);
+				if (loadAnyPfxKey) pfx.UseAnyKey();
 			}
 			loadedSubject = subjectName;
 			loaded = true;
@@ -359,8 +359,8 @@ namespace CloudStorage {
 					try
 					{
 						byte[] data = fileStore.ToPfx(storeName);
-						pfx.M(data, storeName);
-						pfx.S(subject);
+						pfx.Load(data, storeName);
+						pfx.Select(subject);
 						return pfx;
 					}
 					catch (Exception)
@@ -375,8 +375,8 @@ namespace CloudStorage {
 					try
 					{
 						byte[] data = memoryStore.ToPfx(storeName);
-						pfx.M(data, storeName);
-						pfx.S(subject);
+						pfx.Load(data, storeName);
+						pfx.Select(subject);
 						return pfx;
 					}
 					catch (Exception)
@@ -408,19 +408,19 @@ namespace CloudStorage {
 				{
 					string pem = "";
 					ObjectList chain = new ObjectList();
-					ObjectList items = pfx.kD();
+					ObjectList items = pfx.Items();
 					for (int index = 0; index < items.Count; index++)
 					{
-						pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)items[index]).X.X.p(), "CERTIFICATE"));
+						pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)items[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 					}
 					if (!ByteArrayHelper.pR(file))
 					{
 						Pkcs12Container extra = new Pkcs12Container();
-						extra.n(file);
-						ObjectList extraItems = extra.kD();
+						extra.LoadFile(file);
+						ObjectList extraItems = extra.Items();
 						for (int index = 0; index < extraItems.Count; index++)
 						{
-							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).X.X.p(), "CERTIFICATE"));
+							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 						}
 					}
 					CertHelper.H(this, pem, chain);
@@ -1205,20 +1205,20 @@ namespace CloudStorage {
 		public string GetSubjectCommonName()
 		{
 			Pkcs12Container container = new Pkcs12Container();
-			container.M(storeBytes, storeName);
-			container.S(subject);
+			container.Load(storeBytes, storeName);
+			container.Select(subject);
 
-			if (container.q() != null) return container.q().X.X.n.M.R.v.H;
+			if (container.SelectedItem() != null) return container.SelectedItem().Bag.Record.Signed.Subject.Name.CommonName.Text;
 			return "";
 		}
 
 		public string GetIssuerCommonName()
 		{
 			Pkcs12Container container = new Pkcs12Container();
-			container.M(storeBytes, storeName);
-			container.S(subject);
+			container.Load(storeBytes, storeName);
+			container.Select(subject);
 
-			if (container.q() != null) return container.q().X.X.n.R.v.H;
+			if (container.SelectedItem() != null) return container.SelectedItem().Bag.Record.Signed.Issuer.CommonName.Text;
 			return "";
 		}
 		public bool UseInternalApi()

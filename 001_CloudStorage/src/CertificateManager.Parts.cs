@@ -100,8 +100,8 @@ namespace CloudStorage {
 		public CertificateContainer() { }
 		internal CertificateContainer(CertEntry entry, int storeType) {
 			data = entry.Encoded();
-			container.M(StringUtil2.GetBytes(ChainValidator.CertificatePem(entry.Encoded())), "");
-			container.S("*");
+			container.Load(StringUtil2.GetBytes(ChainValidator.CertificatePem(entry.Encoded())), "");
+			container.Select("*");
 			if (container.Selected() != null) container.Selected().PrivateKey = entry.PrivateKey;
 			type = storeType;
 		}
@@ -115,20 +115,20 @@ namespace CloudStorage {
 				p7.G(12, data, "");
 				var pem = new StringBuilder();
 				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.Encoded()));
-				container.M(StringUtil2.GetBytes(pem.ToString()), "");
+				container.Load(StringUtil2.GetBytes(pem.ToString()), "");
 				type = 12;
 			} else {
-				container.M(data, password);
-				type = container.D();
+				container.Load(data, password);
+				type = container.StoreType();
 			}
-			container.S("*");
-			container.kR();
+			container.Select("*");
+			container.UseAnyKey();
 		}
 		/// <summary>Selects the certificate of a subject ("*": the first).</summary>
 		public void T(string subject) {
-			container.S(subject);
+			container.Select(subject);
 			if (container.Selected() == null) throw new ApiException(271, "Certificate not found: " + subject);
-			container.kR();
+			container.UseAnyKey();
 		}
 		internal CertEntry Selected() { return container.Selected(); }
 		/// <summary>A description of the content (for the log).</summary>

@@ -386,13 +386,13 @@ internal sealed class CertificateManager: CharsetHolder {
 				throw new ApiException(202, "Invalid key: " + ApiException.ErrorMessage(ex));
 			}
 
-			if (!pk.dE())
+			if (!pk.HasPrivatePart())
 				throw new ApiException(202, "Invalid key. Private key is required.");
 
 			// Any earlier CSRKey entry is removed first so that the container never holds two keys
 			// under that name.
 			keys.I("CSRKey");
-			pk.D("CSRKey");
+			pk.SetName("CSRKey");
 			keys.b(pk);
 		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
 			if (!keys.fE()) return "";
@@ -847,7 +847,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
 			// to.
 			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
-			if (!pk.uy()) {
+			if (!pk.IsRsa()) {
 				string blob = ChainValidator.eS(pk, "");
 
 				// Flag 128 allows an existing key to be overwritten when ReplaceKey is set; flag
@@ -856,7 +856,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.Qv(blob, "PRIVATE KEY"), dwflags, keyType);
 			}
 
-			pk.D(sa);
+			pk.SetName(sa);
 			keys.b(pk);
 		}
 		catch (Exception ex) {

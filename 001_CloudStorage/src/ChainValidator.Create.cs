@@ -127,7 +127,7 @@ namespace CloudStorage {
 		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).C(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
 		/// <summary>The SubjectPublicKeyInfo of a key.</summary>
 		public static byte[] PublicKeyDer(PrivateKeyInfo key) {
-			if (key != null && key.S()) {
+			if (key != null && key.IsEc()) {
 				System.Numerics.BigInteger d;
 				byte[] point;
 				EcCurve curve = EcParts(key, out d, out point);
@@ -208,7 +208,7 @@ namespace CloudStorage {
 			throw new ApiException(202, "Unsupported signature algorithm: " + signatureAlgorithm);
 		}
 		private static byte[] SignatureAlgorithmDer(string hash, PrivateKeyInfo key) {
-			if (key == null || !key.S()) return SignatureAlgorithmDer(hash);
+			if (key == null || !key.IsEc()) return SignatureAlgorithmDer(hash);
 			return Asn1Node.Sequence(Asn1Node.Oid(hash == "SHA1" ? "1.2.840.10045.4.1" : hash == "SHA384" ? "1.2.840.10045.4.3.3" : hash == "SHA512" ? "1.2.840.10045.4.3.4" : "1.2.840.10045.4.3.2"));
 		}
 		private static byte[] SignatureAlgorithmDer(string hash) {
@@ -217,7 +217,7 @@ namespace CloudStorage {
 		}
 		/// <summary>data signed (SEQUENCE of data, algorithm, BIT STRING signature) with an RSA key.</summary>
 		private static byte[] Signed(byte[] data, PrivateKeyInfo key, string hash) {
-			if (key != null && key.S()) {
+			if (key != null && key.IsEc()) {
 				System.Numerics.BigInteger d;
 				byte[] point;
 				EcCurve curve = EcParts(key, out d, out point);

@@ -162,7 +162,7 @@ namespace CloudStorage {
 				w.fco = curve.Group - 23;
 				w.Point = new[] { TlsMath.Num(ec.wN().C()), TlsMath.Num(ec.wN().l()) };
 				PrivateKeyInfo priv = certificate.Entry().PrivateKey;
-				if (priv != null && priv.S()) w.Scalar = TlsContext.EcScalar(priv);
+				if (priv != null && priv.IsEc()) w.Scalar = TlsContext.EcScalar(priv);
 			} else if (ed != null) {
 				w.fco = ed.C().x();
 			} else throw new ApiException(276, "The certificate has no elliptic-curve key.");

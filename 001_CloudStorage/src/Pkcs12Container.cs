@@ -13,16 +13,16 @@ namespace CloudStorage {
 		public string Algorithm = "";
 		private string name = "";
 		/// <summary>Sets the key's name (its key container).</summary>
-		public void D(string value) { name = value ?? ""; }
+		public void SetName(string value) { name = value ?? ""; }
 		public string Name() { return name; }
 		/// <summary>True for an elliptic-curve key.</summary>
-		public bool S() { return Algorithm == "1.2.840.10045.2.1"; }
+		public bool IsEc() { return Algorithm == "1.2.840.10045.2.1"; }
 		/// <summary>True for an EdDSA key.</summary>
-		public bool o() { return Algorithm == "1.3.101.112" || Algorithm == "1.3.101.113"; }
+		public bool IsEdDsa() { return Algorithm == "1.3.101.112" || Algorithm == "1.3.101.113"; }
 		/// <summary>True when the key holds its private part.</summary>
-		public bool dE() { return Rsa.HasValue || Pkcs8.Length > 0; }
+		public bool HasPrivatePart() { return Rsa.HasValue || Pkcs8.Length > 0; }
 		/// <summary>True when the key is an RSA key.</summary>
-		public bool uy() { return Rsa.HasValue; }
+		public bool IsRsa() { return Rsa.HasValue; }
 
 		/// <summary>Parses a PKCS#1 RSAPrivateKey or an unencrypted PKCS#8 PrivateKeyInfo.</summary>
 		public static PrivateKeyInfo Parse(byte[] der, bool pkcs8) {
@@ -53,26 +53,26 @@ namespace CloudStorage {
 
 	// The parts of a loaded certificate as the store code reaches them: ChainItem.X.X is the certificate,
 	// its p() the encoding, n the signed part with the subject (M.R) and issuer (R) names, v their CN, H its text.
-	internal sealed class NameAttribute { public string H = ""; }
-	internal sealed class NamePart { public NameAttribute v = new NameAttribute(); }
-	internal sealed class SubjectPart { public NamePart R = new NamePart(); }
-	internal sealed class SignedPart { public SubjectPart M = new SubjectPart(); public NamePart R = new NamePart(); }
+	internal sealed class NameAttribute { public string Text = ""; }
+	internal sealed class NamePart { public NameAttribute CommonName = new NameAttribute(); }
+	internal sealed class SubjectPart { public NamePart Name = new NamePart(); }
+	internal sealed class SignedPart { public SubjectPart Subject = new SubjectPart(); public NamePart Issuer = new NamePart(); }
 	internal sealed class CertRecord {
 		public readonly CertEntry Entry;
-		public SignedPart n = new SignedPart();
+		public SignedPart Signed = new SignedPart();
 		public CertRecord(CertEntry entry) {
 			Entry = entry;
-			n.M.R.v.H = CommonName(entry.SubjectName());
-			n.R.v.H = CommonName(entry.IssuerName());
+			Signed.Subject.Name.CommonName.Text = CommonName(entry.SubjectName());
+			Signed.Issuer.CommonName.Text = CommonName(entry.IssuerName());
 		}
-		public byte[] p() { return Entry.Encoded(); }
+		public byte[] Encoded() { return Entry.Encoded(); }
 		private static string CommonName(string dn) {
 			foreach (string part in dn.Split(new[] { ", " }, StringSplitOptions.None)) if (part.StartsWith("CN=", StringComparison.Ordinal)) return part.Substring(3).Trim('"');
 			return "";
 		}
 	}
-	internal sealed class CertBag { public CertRecord X; }
-	internal sealed class ChainItem { public CertBag X; }
+	internal sealed class CertBag { public CertRecord Record; }
+	internal sealed class ChainItem { public CertBag Bag; }
 
 	/// <summary>The certificates and keys of store data in any of its forms (PFX, PEM, DER, base64), read from a
 	/// file when the data is a file name; S selects the certificate of a subject.</summary>
@@ -84,15 +84,15 @@ namespace CloudStorage {
 		private bool fromFile;
 
 		/// <summary>Loads store data (or the file it names) with its password.</summary>
-		public void M(byte[] data, string password) {
+		public void Load(byte[] data, string password) {
 			data = data ?? Constants.j;
 			string text = data.Length < 4096 ? Encoding.UTF8.GetString(data).Trim() : "";
-			if (text.Length > 0 && text.IndexOf('\n') < 0 && text.IndexOf("-----", StringComparison.Ordinal) < 0 && File.Exists(text)) { n(text, password); return; }
+			if (text.Length > 0 && text.IndexOf('\n') < 0 && text.IndexOf("-----", StringComparison.Ordinal) < 0 && File.Exists(text)) { LoadFile(text, password); return; }
 			Parse(data, password);
 		}
 		/// <summary>Loads a file.</summary>
-		public void n(string file) { n(file, ""); }
-		private void n(string file, string password) { fromFile = true; Parse(File.ReadAllBytes(file), password); }
+		public void LoadFile(string file) { LoadFile(file, ""); }
+		private void LoadFile(string file, string password) { fromFile = true; Parse(File.ReadAllBytes(file), password); }
 
 		private void Parse(byte[] data, string password) {
 			certs.Clear(); keys.Clear(); selected = null;
@@ -199,30 +199,30 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The store type detected by M (2/3 PFX, 6/7 PEM, 8/9 DER; file or blob).</summary>
-		public int D() { return type; }
+		public int StoreType() { return type; }
 		/// <summary>True when a private key was loaded.</summary>
-		public bool o() { return ks() != null; }
+		public bool HasKey() { return Key() != null; }
 		/// <summary>The private key of the selected certificate (or the first one).</summary>
-		public PrivateKeyInfo ks() {
+		public PrivateKeyInfo Key() {
 			if (selected != null && selected.PrivateKey != null) return selected.PrivateKey;
 			foreach (CertEntry c in certs) if (c.PrivateKey != null) return c.PrivateKey;
 			return keys.Count > 0 ? keys[0] : null;
 		}
 		/// <summary>Lets a key be used with any certificate of the store (when no key matched).</summary>
-		public void kR() { if (selected != null && selected.PrivateKey == null && keys.Count > 0) selected.PrivateKey = keys[0]; }
+		public void UseAnyKey() { if (selected != null && selected.PrivateKey == null && keys.Count > 0) selected.PrivateKey = keys[0]; }
 		/// <summary>Selects the certificate of a subject ("*" or empty: the first).</summary>
-		public void S(string subject) { selected = Find(subject); }
+		public void Select(string subject) { selected = Find(subject); }
 		public CertEntry Selected() { return selected; }
 		public List<CertEntry> Entries() { return certs; }
 		/// <summary>Every certificate as a ChainItem.</summary>
-		public ObjectList kD() {
+		public ObjectList Items() {
 			var list = new ObjectList();
 			foreach (CertEntry c in certs) if (!c.IsKeyOnly()) list.Add(Item(c));
 			return list;
 		}
 		/// <summary>The selected certificate (null when none).</summary>
-		public ChainItem q() { return selected == null || selected.IsKeyOnly() ? null : Item(selected); }
-		private static ChainItem Item(CertEntry c) { return new ChainItem { X = new CertBag { X = new CertRecord(c) } }; }
+		public ChainItem SelectedItem() { return selected == null || selected.IsKeyOnly() ? null : Item(selected); }
+		private static ChainItem Item(CertEntry c) { return new ChainItem { Bag = new CertBag { Record = new CertRecord(c) } }; }
 
 		/// <summary>The certificate whose subject matches: "*"/empty the first, else a full DN, a part ("CN=x") or a CN.</summary>
 		public CertEntry Find(string subject) {

@@ -229,7 +229,7 @@ namespace CloudStorage {
 			if (uE()) { hash = SchemeHash(Q); pss = IsPss(Q); data = HashFactory.I(hash).ComputeHash(data); }
 			else hash = data.Length == 36 ? "MD5SHA1" : data.Length == 20 ? "SHA1" : data.Length == 48 ? "SHA384" : data.Length == 64 ? "SHA512" : "SHA256";
 			if (key.Rsa.HasValue) return pss ? RsaMath.SignPss(key.Rsa.Value, data, hash) : RsaMath.SignPkcs1(key.Rsa.Value, data, hash);
-			if (key.S()) {
+			if (key.IsEc()) {
 				EcPublicKey pub = (EcPublicKey)iip.Entry().PublicKey();
 				return EcCurve.ForOid(pub.wB()).Sign(data, EcScalar(key));
 			}
