@@ -24,26 +24,26 @@ namespace CloudStorage {
 	internal sealed class CustomExtension : CertExtension {
 		public CustomExtension() { }
 		public CustomExtension(string oid, byte[] value, bool critical) : base(oid, value, critical) { }
-		public string W() { return GetName(); }
-		public void M(string oid) { SetName(oid); }
-		public byte[] l() { return GetValue(); }
-		public void v(byte[] value) { SetValue(value); }
-		public bool p() { return IsCritical(); }
-		public void D(bool critical) { SetCritical(critical); }
+		public string Oid() { return GetName(); }
+		public void SetOid(string oid) { SetName(oid); }
+		public byte[] Value() { return GetValue(); }
+		public void ChangeValue(byte[] value) { SetValue(value); }
+		public bool Critical() { return IsCritical(); }
+		public void ChangeCritical(bool critical) { SetCritical(critical); }
 	}
 
 	/// <summary>An encoded extension value (b).</summary>
 	internal sealed class CertificateExtension {
 		private readonly byte[] value;
 		public CertificateExtension(byte[] value) { this.value = value; }
-		public byte[] b() { return value; }
+		public byte[] Value() { return value; }
 	}
 
 	/// <summary>The keyUsage BIT STRING of flags given as big-endian bytes j (decipherOnly 0x8000 high): their low byte is the first byte of the bits.</summary>
 	internal sealed class DerEncoder {
-		public byte[] j = Constants.j;
-		public byte[] b() {
-			byte[] bits = (byte[])j.Clone();
+		public byte[] Flags = Constants.j;
+		public byte[] Encode() {
+			byte[] bits = (byte[])Flags.Clone();
 			Array.Reverse(bits);
 			return new KeyUsageBitString { g = bits }.p();
 		}
@@ -52,41 +52,41 @@ namespace CloudStorage {
 	/// <summary>One value set of a request attribute (D sets its encoded value).</summary>
 	internal sealed class CsrAttributeSet {
 		private byte[] value = Constants.j;
-		public void D(byte[] encoded) { value = encoded ?? Constants.j; }
-		public byte[] b() { return value; }
+		public void SetValue(byte[] encoded) { value = encoded ?? Constants.j; }
+		public byte[] Value() { return value; }
 	}
 
 	/// <summary>An attribute of a certificate request: type R.U (OID) and values isv (a SET).</summary>
 	internal sealed class CsrRequestAttribute {
-		internal sealed class AttributeType { public string U = ""; }
+		internal sealed class AttributeType { public string Oid = ""; }
 		internal sealed class AttributeValues {
 			private readonly List<CsrAttributeSet> values = new List<CsrAttributeSet>();
-			public void v(CsrAttributeSet value) { values.Add(value); }
-			public byte[] b() {
+			public void Add(CsrAttributeSet value) { values.Add(value); }
+			public byte[] Encode() {
 				var parts = new List<byte[]>();
-				foreach (CsrAttributeSet s in values) parts.Add(s.b());
+				foreach (CsrAttributeSet s in values) parts.Add(s.Value());
 				return Asn1Node.Encode(0x31, Asn1Node.Concat(parts.ToArray()));
 			}
 		}
-		public readonly AttributeType R = new AttributeType();
-		public readonly AttributeValues isv = new AttributeValues();
+		public readonly AttributeType Type = new AttributeType();
+		public readonly AttributeValues Values = new AttributeValues();
 		/// <summary>The encoded attribute.</summary>
-		public byte[] b() { return Asn1Node.Sequence(Asn1Node.Oid(R.U), isv.b()); }
+		public byte[] Encode() { return Asn1Node.Sequence(Asn1Node.Oid(Type.Oid), Values.Encode()); }
 	}
 
 	/// <summary>A signed certificate request (b: its DER).</summary>
 	internal sealed class CertificateSubject {
 		private readonly byte[] der;
 		public CertificateSubject(byte[] der) { this.der = der; }
-		public byte[] b() { return der; }
+		public byte[] Der() { return der; }
 	}
 
 	/// <summary>A certificate found in a store: subject T, encoding U.</summary>
 	internal sealed class CertificateChainEntry {
 		private readonly CertEntry entry;
 		public CertificateChainEntry(CertEntry entry) { this.entry = entry; }
-		public string T() { return entry.SubjectName(); }
-		public byte[] U() { return entry.Encoded(); }
+		public string Subject() { return entry.SubjectName(); }
+		public byte[] Encoded() { return entry.Encoded(); }
 	}
 
 	/// <summary>Parsed certificate data (PFX, PEM, DER, P7B) with its keys, and a list of named keys.</summary>

@@ -257,8 +257,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					var writer = new DerEncoder();
 					// The flags are encoded into a DER value two bytes wide.
-					writer.j = StringUtil2.C(coll.GetInt(), 2);
-					smime = writer.b();
+					writer.Flags = StringUtil2.C(coll.GetInt(), 2);
+					smime = writer.Encode();
 				}
 				SetExtension("2.5.29.15", smime);
 			}
@@ -285,8 +285,8 @@ internal sealed class CertificateManager: CharsetHolder {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
-					writer.j = StringUtil2.C(coll.GetInt(), 2);
-					smime = writer.b();
+					writer.Flags = StringUtil2.C(coll.GetInt(), 2);
+					smime = writer.Encode();
 				}
 				this.SetExtension("2.5.29.15", smime);
 			}
@@ -307,7 +307,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).b();
+					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).Value();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
@@ -420,22 +420,22 @@ internal sealed class CertificateManager: CharsetHolder {
 				throw new ApiException(202, "Index out of Extensions boundary");
 
 			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return wE.p().ToString();
-			wE.D(coll.GetBool());
+			if (coll.IsQuery()) return wE.Critical().ToString();
+			wE.ChangeCritical(coll.GetBool());
 		} else if (coll.Matches("CertCustomExtensionOID")) {
 			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
 			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return wE.W();
-			wE.M(coll.GetValue());
+			if (coll.IsQuery()) return wE.Oid();
+			wE.SetOid(coll.GetValue());
 		} else if (coll.Matches("CertCustomExtensionValue")) {
 			if (coll.GetIndex() >= customExtensions.C())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
 			CustomExtension wE = (CustomExtension)customExtensions.C(coll.GetIndex());
-			if (coll.IsQuery()) return StringUtil2.VW(wE.l());
-			wE.v(StringUtil2.Vx(coll.GetValue()));
+			if (coll.IsQuery()) return StringUtil2.VW(wE.Value());
+			wE.ChangeValue(StringUtil2.Vx(coll.GetValue()));
 		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.vB();
@@ -906,8 +906,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				CustomExtension extension = (CustomExtension)certExtensions[i];
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
-				entry.cU(extension.W());
-				entry.cj(extension.l());
+				entry.cU(extension.Oid());
+				entry.cj(extension.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
 					extensions.eC();
@@ -920,7 +920,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.17");
-				entry.cj(altNames.b());
+				entry.cj(altNames.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
 					extensions.eC();
@@ -930,11 +930,11 @@ internal sealed class CertificateManager: CharsetHolder {
 
 			if (requestUsageFlags > 0) {
 				DerEncoder writer = new DerEncoder();
-				writer.j = StringUtil2.C(requestUsageFlags, 2);
+				writer.Flags = StringUtil2.C(requestUsageFlags, 2);
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.15");
-				entry.cj(writer.b());
+				entry.cj(writer.Encode());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
 					extensions.eC();
@@ -957,9 +957,9 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (extensions != null) {
 				CsrRequestAttribute attribute = new CsrRequestAttribute();
 				CsrAttributeSet attributeSet = new CsrAttributeSet();
-				attributeSet.D(extensions.eL());
-				attribute.R.U = "1.2.840.113549.1.9.14";
-				attribute.isv.v(attributeSet);
+				attributeSet.SetValue(extensions.eL());
+				attribute.Type.Oid = "1.2.840.113549.1.9.14";
+				attribute.Values.Add(attributeSet);
 				attributes.Add(attribute);
 			}
 
@@ -982,7 +982,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 
 			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
-			return StringUtil2.GetString(StringUtil2.b(request.b(), "CERTIFICATE REQUEST"));
+			return StringUtil2.GetString(StringUtil2.b(request.Der(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
 			throw new ApiException(ex, 285, ex.Message);
@@ -1346,7 +1346,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								} catch {
 								}
 
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1357,7 +1357,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								} catch {
 								}
 
-								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(cert.pj(), issuer.U())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(cert.pj(), issuer.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1395,7 +1395,7 @@ internal sealed class CertificateManager: CharsetHolder {
 						try {
 							try {
 								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
-								if (trusted != null && !string.IsNullOrEmpty(trusted.T()) && ByteBuffer3.BytesEqual(root.pj(), trusted.U())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(root.pj(), trusted.Encoded())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
 									errorStatus &= ~32;
@@ -1404,7 +1404,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								}
 
 								CertificateChainEntry issuer = fileStore.A(root.ph(), CharsetHolder.awa);
-								if (issuer != null && !string.IsNullOrEmpty(issuer.T()) && ChainValidator.Z(root.pj(), issuer.U())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(root.pj(), issuer.Encoded())) {
 									errorStatus &= ~32;
 									found = true;
 									break;
@@ -1542,11 +1542,11 @@ internal sealed class CertificateManager: CharsetHolder {
 	private void SetExtension(string oid, byte[] value) {
 		for (int i = 0; i < customExtensions.C(); i++) {
 			CustomExtension extension = (CustomExtension)customExtensions.H(i);
-			if (oid.Equals(extension.W())) {
+			if (oid.Equals(extension.Oid())) {
 				if (value == null || value.Length == 0)
 					customExtensions.a(i);
 				else
-					((CustomExtension)customExtensions.C(i)).v(value);
+					((CustomExtension)customExtensions.C(i)).ChangeValue(value);
 				return;
 			}
 		}
@@ -1557,8 +1557,8 @@ internal sealed class CertificateManager: CharsetHolder {
 	private byte[] GetExtension(string oid) {
 		for (int i = 0; i < customExtensions.C(); i++) {
 			CustomExtension extension = (CustomExtension)customExtensions.C(i);
-			if (oid.Equals(extension.W()))
-				return extension.l();
+			if (oid.Equals(extension.Oid()))
+				return extension.Value();
 		}
 		return null;
 	}

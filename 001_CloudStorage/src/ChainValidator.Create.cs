@@ -52,8 +52,8 @@ namespace CloudStorage {
 		/// <summary>A keyUsage value of flags.</summary>
 		public static byte[] KeyUsageValue(int flags) {
 			var writer = new DerEncoder();
-			writer.j = StringUtil2.C(flags, 2);
-			return writer.b();
+			writer.Flags = StringUtil2.C(flags, 2);
+			return writer.Encode();
 		}
 
 		/// <summary>The subjectAltName value as text ("a, b").</summary>
@@ -320,7 +320,7 @@ namespace CloudStorage {
 			if (extensions != null)
 				for (int i = 0; i < extensions.C(); i++) {
 					CustomExtension e = (CustomExtension)extensions.C(i);
-					if (!string.IsNullOrEmpty(e.W()) && e.l() != null && e.l().Length > 0) list.Add(ExtensionDer(e.W(), e.l(), e.p()));
+					if (!string.IsNullOrEmpty(e.Oid()) && e.Value() != null && e.Value().Length > 0) list.Add(ExtensionDer(e.Oid(), e.Value(), e.Critical()));
 				}
 			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : ep(publicKeyAlgorithm, keyLength);
 			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.q();
@@ -331,7 +331,7 @@ namespace CloudStorage {
 		/// <summary>A certificate request (PKCS#10) of a key and subject, with attributes (CsrRequestAttribute).</summary>
 		public static CertificateSubject f(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
 			var attrs = new List<byte[]>();
-			for (int i = 0; attributes != null && i < attributes.C(); i++) attrs.Add(((CsrRequestAttribute)attributes.C(i)).b());
+			for (int i = 0; attributes != null && i < attributes.C(); i++) attrs.Add(((CsrRequestAttribute)attributes.C(i)).Encode());
 			byte[] info = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), NameDer(subject), PublicKeyDer(key), Asn1Node.Encode(0xa0, Asn1Node.Concat(attrs.ToArray())));
 			return new CertificateSubject(Signed(info, key, HashName(signatureAlgorithm)));
 		}

@@ -221,15 +221,15 @@ namespace CloudStorage {
 		}
 		/// <summary>The value of an extension, or null.</summary>
 		public byte[] S(string oid) {
-			foreach (CustomExtension e in pq()) if (e.W() == oid) return e.l();
+			foreach (CustomExtension e in pq()) if (e.Oid() == oid) return e.Value();
 			return null;
 		}
 		private void SetExtension(string oid, byte[] value) {
 			if (!writable) throw new ApiException(202, "The certificate cannot be modified.");
 			ObjectList2 list = pq();
 			for (int i = 0; i < list.C(); i++)
-				if (((CustomExtension)list.C(i)).W() == oid) {
-					if (value == null) list.a(i); else ((CustomExtension)list.C(i)).v(value);
+				if (((CustomExtension)list.C(i)).Oid() == oid) {
+					if (value == null) list.a(i); else ((CustomExtension)list.C(i)).ChangeValue(value);
 					return;
 				}
 			if (value != null) list.Add(new CustomExtension(oid, value, oid == "2.5.29.15"));
@@ -239,7 +239,7 @@ namespace CloudStorage {
 		/// <summary>Sets the key usage by names ("digitalSignature, keyEncipherment").</summary>
 		public void T(string usage) { g(ChainValidator.UsageFlags(usage)); }
 		/// <summary>Sets the subject alternative names ("" removes them).</summary>
-		public void Y(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).b()); }
+		public void Y(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).Value()); }
 		/// <summary>Sets the extended key usage OIDs ("" removes it).</summary>
 		public void o(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
 
