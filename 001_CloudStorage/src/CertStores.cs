@@ -162,8 +162,8 @@ namespace CloudStorage {
 		public override void j(byte[] certData, string dataPassword, string subject) {
 			if (storeType != 0 && storeType != 1) { base.j(certData, dataPassword, subject); return; }
 			var added = new CertificateContainer();
-			added.p(certData, dataPassword);
-			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
+			added.Load(certData, dataPassword);
+			added.Select(string.IsNullOrEmpty(subject) ? "*" : subject);
 			CertEntry entry = added.Selected();
 			X509Certificate2 cert = entry.PrivateKey != null && entry.PrivateKey.Rsa.HasValue
 				? new X509Certificate2(ChainValidator.Pfx(entry.Encoded(), entry.PrivateKey, ""), "", X509KeyStorageFlags.PersistKeySet | X509KeyStorageFlags.Exportable)

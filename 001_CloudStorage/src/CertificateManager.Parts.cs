@@ -107,7 +107,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Parses data (PFX with its password, PEM, DER or base64, P7B).</summary>
-		public void p(byte[] value, string password) {
+		public void Load(byte[] value, string password) {
 			data = value ?? Constants.j;
 			string text = Encoding.ASCII.GetString(data);
 			if (text.IndexOf("-----BEGIN PKCS7-----", StringComparison.Ordinal) >= 0) {
@@ -125,46 +125,46 @@ namespace CloudStorage {
 			container.UseAnyKey();
 		}
 		/// <summary>Selects the certificate of a subject ("*": the first).</summary>
-		public void T(string subject) {
+		public void Select(string subject) {
 			container.Select(subject);
 			if (container.Selected() == null) throw new ApiException(271, "Certificate not found: " + subject);
 			container.UseAnyKey();
 		}
 		internal CertEntry Selected() { return container.Selected(); }
 		/// <summary>A description of the content (for the log).</summary>
-		public string fs() {
+		public string Describe() {
 			var sb = new StringBuilder("Certificate data: " + ChainValidator.QC(type) + ", " + container.Entries().Count + " certificate(s)");
 			foreach (CertEntry e in container.Entries()) if (!e.IsKeyOnly()) sb.Append("\r\n\t").Append(e.SubjectName()).Append(e.PrivateKey != null ? " (with private key)" : "");
 			return sb.ToString();
 		}
 		/// <summary>The store type of the data (PFX 3, PEM with key 7, certificate 9, P7B 12; files 2, 6, 8, 11).</summary>
-		public int W() {
+		public int StoreType() {
 			if (type == 6 || type == 7) return Selected() != null && Selected().PrivateKey != null ? type : type + 2;
 			return type;
 		}
 		/// <summary>True for PFX data.</summary>
-		public bool Y() { return type == 2 || type == 3; }
+		public bool IsPfx() { return type == 2 || type == 3; }
 		/// <summary>True for PEM data with a private key.</summary>
-		public bool M() { return !Y() && Selected() != null && Selected().PrivateKey != null; }
+		public bool IsPemWithKey() { return !IsPfx() && Selected() != null && Selected().PrivateKey != null; }
 		/// <summary>True for a certificate without a key.</summary>
-		public bool n() { return !Y() && !M() && Selected() != null; }
+		public bool IsCertificateOnly() { return !IsPfx() && !IsPemWithKey() && Selected() != null; }
 		/// <summary>The data as given (the PFX).</summary>
-		public byte[] v() { return data; }
+		public byte[] PfxData() { return data; }
 		/// <summary>The data as given (PFX or PEM with the key).</summary>
-		public byte[] T() { return data; }
+		public byte[] DataWithKey() { return data; }
 		/// <summary>The selected certificate's encoding.</summary>
-		public byte[] I() { return Selected() == null ? Constants.j : Selected().Encoded(); }
+		public byte[] Encoded() { return Selected() == null ? Constants.j : Selected().Encoded(); }
 
 		// ---- named keys ----
 		/// <summary>The key of a name, or null.</summary>
-		public PrivateKeyInfo S(string name) { return keys.Find(k => k.Name() == name); }
+		public PrivateKeyInfo KeyNamed(string name) { return keys.Find(k => k.Name() == name); }
 		/// <summary>Removes the keys of a name.</summary>
-		public void I(string name) { keys.RemoveAll(k => k.Name() == name); }
-		public void b(PrivateKeyInfo key) { keys.Add(key); }
-		public bool fE() { return keys.Count > 0; }
+		public void RemoveKeys(string name) { keys.RemoveAll(k => k.Name() == name); }
+		public void AddKey(PrivateKeyInfo key) { keys.Add(key); }
+		public bool HasKeys() { return keys.Count > 0; }
 		/// <summary>The key created last.</summary>
-		public PrivateKeyInfo fI() { return keys[keys.Count - 1]; }
-		public void fT() { keys.Clear(); }
+		public PrivateKeyInfo LastKey() { return keys[keys.Count - 1]; }
+		public void ClearKeys() { keys.Clear(); }
 	}
 
 	/// <summary>A certificate store as CertificateManager opens (G), searches (A), lists (Q), imports into (y, j) and
@@ -197,8 +197,8 @@ namespace CloudStorage {
 		/// <summary>Adds certificate data (DER, PEM or PFX) to the store: to its file for file types, else not supported.</summary>
 		public virtual void j(byte[] certData, string dataPassword, string subject) {
 			var added = new CertificateContainer();
-			added.p(certData, dataPassword);
-			added.T(string.IsNullOrEmpty(subject) ? "*" : subject);
+			added.Load(certData, dataPassword);
+			added.Select(string.IsNullOrEmpty(subject) ? "*" : subject);
 			CertEntry entry = added.Selected();
 			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.mg(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
 			Entries().Add(entry);
@@ -292,8 +292,8 @@ namespace CloudStorage {
 		/// <summary>Imports PEM data with its key (as PFX).</summary>
 		public void L(byte[] pem, string subject, int action) {
 			var container = new CertificateContainer();
-			container.p(pem, "");
-			container.T(subject);
+			container.Load(pem, "");
+			container.Select(subject);
 			f(ChainValidator.Pfx(container.Selected().Encoded(), container.Selected().PrivateKey, ""), subject, "", action);
 		}
 		/// <summary>Imports an encoded certificate.</summary>

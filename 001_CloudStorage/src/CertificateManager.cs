@@ -373,7 +373,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			return "";
 		} else if (coll.Matches("CSRKey")) {
 			if (coll.IsQuery()) {
-				var key = keys.S("CSRKey");
+				var key = keys.KeyNamed("CSRKey");
 				return (key == null) ? "" : ChainValidator.Qh(key);
 			}
 
@@ -391,12 +391,12 @@ internal sealed class CertificateManager: CharsetHolder {
 
 			// Any earlier CSRKey entry is removed first so that the container never holds two keys
 			// under that name.
-			keys.I("CSRKey");
+			keys.RemoveKeys("CSRKey");
 			pk.SetName("CSRKey");
-			keys.b(pk);
+			keys.AddKey(pk);
 		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
-			if (!keys.fE()) return "";
-			return ChainValidator.eS(keys.fI(), "") + "\r\n" + ChainValidator.Qy(keys.fI());
+			if (!keys.HasKeys()) return "";
+			return ChainValidator.eS(keys.LastKey(), "") + "\r\n" + ChainValidator.Qy(keys.LastKey());
 		} else if (coll.Matches("LogLevel")) {
 			if (coll.IsQuery()) return logLevel.ToString();
 			this.logLevel = coll.GetInt();
@@ -576,7 +576,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
 					var pfx = new CertificateContainer();
-					pfx.p(certData, password);
+					pfx.Load(certData, password);
 					ImportCertificate(pfx, password, sa);
 				}
 				else if (storeType == 2) {
@@ -624,7 +624,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
 			var pfx = new CertificateContainer();
-			pfx.p(certData, password);
+			pfx.Load(certData, password);
 			ImportCertificate(pfx, password, sa);
 		}
 		else
@@ -651,17 +651,17 @@ internal sealed class CertificateManager: CharsetHolder {
 		LogStoreContent(StringUtil2.GetBytes(sa), "Input certificate");
 		CertificateContainer pfx = new CertificateContainer();
 		try {
-			pfx.p(StringUtil2.GetBytes(sa), sb);
-			pfx.T(sc);
+			pfx.Load(StringUtil2.GetBytes(sa), sb);
+			pfx.Select(sc);
 		} finally {
-			LogInfo(pfx.fs());
+			LogInfo(pfx.Describe());
 		}
 
 		// The value 99 turns off the store-type check. Types 0 and 1 always pass, 6/8/13 and
 		// 7/9/10 each accept any type from their own group, and the remaining listed types must
 		// match exactly.
 		if (importCertStoreType != 99)
-			ValidateImportStoreType(importCertStoreType, pfx.W());
+			ValidateImportStoreType(importCertStoreType, pfx.StoreType());
 
 		ImportCertificate(pfx, sb, sc);
 	}
@@ -718,14 +718,14 @@ internal sealed class CertificateManager: CharsetHolder {
 			// imported with certPassword.
 			store.G(storeType, storeContent, password);
 			try {
-				if (container.Y())
-					store.f(container.v(), subject, certPassword, importCertAction);
-				else if (container.M())
-					store.L(container.T(), subject, importCertAction);
-				else if (container.n())
-					store.m(container.I(), importCertAction);
+				if (container.IsPfx())
+					store.f(container.PfxData(), subject, certPassword, importCertAction);
+				else if (container.IsPemWithKey())
+					store.L(container.DataWithKey(), subject, importCertAction);
+				else if (container.IsCertificateOnly())
+					store.m(container.Encoded(), importCertAction);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
 				store.AP();
 			}
@@ -734,12 +734,12 @@ internal sealed class CertificateManager: CharsetHolder {
 			FileCertStore store = new FileCertStore();
 			store.G(storeType, storeContent, password);
 			try {
-				if (container.Y())
-					store.j(container.T(), certPassword, subject);
-				else if (container.M() || container.n())
-					store.j(container.I(), certPassword, subject);
+				if (container.IsPfx())
+					store.j(container.DataWithKey(), certPassword, subject);
+				else if (container.IsPemWithKey() || container.IsCertificateOnly())
+					store.j(container.Encoded(), certPassword, subject);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.W()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
 				store.AP();
 			}
@@ -760,10 +760,10 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tExport Private Key: " + exportKey.ToString() +
 					"\n\tPFXFile: " + sa +
 					"\n\tPassword: " + (string.IsNullOrEmpty(sb) ? "" : "********") +
-					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.W()));
+					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.StoreType()));
 		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
 		// combination is encoded here.
-		if (exportCertificate.Y() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
+		if (exportCertificate.IsPfx() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
 			exportedContent = ExportToPfx(sb);
 		else {
 			Hashtable ht = new Hashtable();
@@ -840,7 +840,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// The previously created key is cleared before generating, so CreatedKey never reports a
 		// key from an earlier call.
-		keys.fT();
+		keys.ClearKeys();
 
 		try {
 			string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
@@ -857,7 +857,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 
 			pk.SetName(sa);
-			keys.b(pk);
+			keys.AddKey(pk);
 		}
 		catch (Exception ex) {
 			throw new ApiException(202, "Key creation failed: " + ApiException.ErrorMessage(ex));
@@ -963,7 +963,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				attributes.Add(attribute);
 			}
 
-			PrivateKeyInfo key = keys.S("CSRKey");
+			PrivateKeyInfo key = keys.KeyNamed("CSRKey");
 			if (key != null)
 				LogInfo("Using private key specified by the CSRKey setting.");
 
