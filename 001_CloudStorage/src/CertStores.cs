@@ -159,8 +159,8 @@ namespace CloudStorage {
 			if (storeType == 0 || storeType == 1) LoadSystemStore(); else base.Load();
 		}
 		/// <summary>Adds certificate data (PFX with its key, PEM or DER) to the system store, else to the store's file.</summary>
-		public override void j(byte[] certData, string dataPassword, string subject) {
-			if (storeType != 0 && storeType != 1) { base.j(certData, dataPassword, subject); return; }
+		public override void Import(byte[] certData, string dataPassword, string subject) {
+			if (storeType != 0 && storeType != 1) { base.Import(certData, dataPassword, subject); return; }
 			var added = new CertificateContainer();
 			added.Load(certData, dataPassword);
 			added.Select(string.IsNullOrEmpty(subject) ? "*" : subject);

@@ -112,7 +112,7 @@ namespace CloudStorage {
 			string text = Encoding.ASCII.GetString(data);
 			if (text.IndexOf("-----BEGIN PKCS7-----", StringComparison.Ordinal) >= 0) {
 				var p7 = new Pkcs7CertStore();
-				p7.G(12, data, "");
+				p7.OpenStore(12, data, "");
 				var pem = new StringBuilder();
 				foreach (CertEntry e in p7.Entries()) pem.Append(ChainValidator.CertificatePem(e.Encoded()));
 				container.Load(StringUtil2.GetBytes(pem.ToString()), "");
@@ -170,32 +170,32 @@ namespace CloudStorage {
 	/// <summary>A certificate store as CertificateManager opens (G), searches (A), lists (Q), imports into (y, j) and
 	/// closes (AP) it; the managed stores of CertStores.cs derive from it.</summary>
 	internal abstract class CertificateStoreHandler : ICertStore {
-		public virtual void G(int type, byte[] content, string storePassword) { Open(type, content, storePassword); }
-		public virtual void AP() { Close(); }
+		public virtual void OpenStore(int type, byte[] content, string storePassword) { Open(type, content, storePassword); }
+		public virtual void CloseStore() { Close(); }
 		/// <summary>The certificate of a subject (or of the encoded certificate), or null.</summary>
-		public virtual CertificateChainEntry A(string subject, byte[] certData) {
+		public virtual CertificateChainEntry FindCertificate(string subject, byte[] certData) {
 			CertEntry e = FindEntry(subject, certData);
 			return e == null || e.IsKeyOnly() ? null : new CertificateChainEntry(e);
 		}
 		/// <summary>Signs a certificate request with the store's own API; managed stores have none (the caller signs it itself).</summary>
-		public virtual string A(byte[] request, int serial, int validityOffset, int validityDays, string signatureAlgorithm) {
+		public virtual string SignRequest(byte[] request, int serial, int validityOffset, int validityDays, string signatureAlgorithm) {
 			throw new ApiException(702, "The store does not sign certificate requests.");
 		}
 		/// <summary>Lists the store's certificates to the manager.</summary>
-		public virtual void Q(CertificateManager manager) {
+		public virtual void ListCertificates(CertificateManager manager) {
 			foreach (CertEntry e in Entries())
 				if (!e.IsKeyOnly()) manager.WriteCertListEntry(e.Encoded(), e.SubjectName(), e.IssuerName(), e.SerialHex(), e.PrivateKey != null);
 		}
 		/// <summary>The store as PFX data.</summary>
-		public virtual byte[] X(string exportPassword) { return ToPfx(exportPassword); }
+		public virtual byte[] Export(string exportPassword) { return ToPfx(exportPassword); }
 		/// <summary>Imports a signed certificate (PEM or DER) into the store, with the key the store holds for it.</summary>
-		public virtual void y(byte[] certificate, string keyPassword, string csp, int keyType) {
+		public virtual void ImportSigned(byte[] certificate, string keyPassword, string csp, int keyType) {
 			string text = Encoding.ASCII.GetString(certificate);
 			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate;
-			j(der, keyPassword, "*");
+			Import(der, keyPassword, "*");
 		}
 		/// <summary>Adds certificate data (DER, PEM or PFX) to the store: to its file for file types, else not supported.</summary>
-		public virtual void j(byte[] certData, string dataPassword, string subject) {
+		public virtual void Import(byte[] certData, string dataPassword, string subject) {
 			var added = new CertificateContainer();
 			added.Load(certData, dataPassword);
 			added.Select(string.IsNullOrEmpty(subject) ? "*" : subject);
@@ -220,7 +220,7 @@ namespace CloudStorage {
 
 	/// <summary>PKCS#7 (P7B) certificates (store types 11, 12); n gives the first one's encoding.</summary>
 	internal sealed class Pkcs7CertStore : StoreHelper {
-		public byte[] n() {
+		public byte[] FirstEncoded() {
 			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly()) return e.Encoded();
 			throw new ApiException(271, "No certificate in the PKCS#7 data.");
 		}
@@ -238,7 +238,7 @@ namespace CloudStorage {
 	internal sealed unsafe class WindowsCertStore : CertificateStoreHandler {
 		private IntPtr store = IntPtr.Zero;
 
-		public override void G(int type, byte[] content, string storePassword) {
+		public override void OpenStore(int type, byte[] content, string storePassword) {
 			storeType = type;
 			storeData = content ?? Constants.j;
 			password = storePassword ?? "";
@@ -246,7 +246,7 @@ namespace CloudStorage {
 			else store = Certificates.CertificateUtils.OpenStoreFromBytes(File.Exists(StringUtil2.Vm(storeData)) ? File.ReadAllBytes(StringUtil2.Vm(storeData)) : storeData, password, true);
 			if (store == IntPtr.Zero) throw new ApiException(271, "Cannot open certificate store: " + NSSystem.FormatLastError());
 		}
-		public override void AP() {
+		public override void CloseStore() {
 			if (store != IntPtr.Zero) WinSSL.CertCloseStore(store, 0);
 			store = IntPtr.Zero;
 		}
@@ -254,12 +254,12 @@ namespace CloudStorage {
 			IntPtr context = IntPtr.Zero;
 			while ((context = WinSSL.CertEnumCertificatesInStore(store, context)) != IntPtr.Zero) yield return context;
 		}
-		public override CertificateChainEntry A(string subject, byte[] certData) {
+		public override CertificateChainEntry FindCertificate(string subject, byte[] certData) {
 			IntPtr context = Certificates.CertificateUtils.FindMatchingCertificate(store, subject, certData != null && certData.Length > 0 ? certData : null, false);
 			if (context == IntPtr.Zero) return null;
 			try { return new CertificateChainEntry(new CertEntry(Certificates.CertificateUtils.GetEncoded(context))); } finally { WinSSL.CertFreeCertificateContext(context); }
 		}
-		public override void Q(CertificateManager manager) {
+		public override void ListCertificates(CertificateManager manager) {
 			foreach (IntPtr context in Contexts()) {
 				var entry = new CertEntry(Certificates.CertificateUtils.GetEncoded(context));
 				int size = 0;
@@ -267,7 +267,7 @@ namespace CloudStorage {
 				manager.WriteCertListEntry(entry.Encoded(), entry.SubjectName(), entry.IssuerName(), entry.SerialHex(), hasKey);
 			}
 		}
-		public override byte[] X(string exportPassword) {
+		public override byte[] Export(string exportPassword) {
 			var blob = new CRYPT_BLOB();
 			// EXPORT_PRIVATE_KEYS (4): first the size, then the data.
 			if (!WinSSL.PFXExportCertStoreEx(store, ref blob, exportPassword, IntPtr.Zero, 4)) throw new ApiException(288, "Cannot export certificate: " + NSSystem.FormatLastError());
@@ -280,7 +280,7 @@ namespace CloudStorage {
 			return data;
 		}
 		/// <summary>Imports the certificate of a subject from PFX data.</summary>
-		public void f(byte[] pfx, string subject, string pfxPassword, int action) {
+		public void ImportPfx(byte[] pfx, string subject, string pfxPassword, int action) {
 			IntPtr source = Certificates.CertificateUtils.OpenStoreFromBytes(pfx, pfxPassword, true);
 			if (source == IntPtr.Zero) throw new ApiException(271, "Cannot open PFX data: " + NSSystem.FormatLastError());
 			try {
@@ -290,23 +290,23 @@ namespace CloudStorage {
 			} finally { WinSSL.CertCloseStore(source, 0); }
 		}
 		/// <summary>Imports PEM data with its key (as PFX).</summary>
-		public void L(byte[] pem, string subject, int action) {
+		public void ImportPem(byte[] pem, string subject, int action) {
 			var container = new CertificateContainer();
 			container.Load(pem, "");
 			container.Select(subject);
-			f(ChainValidator.Pfx(container.Selected().Encoded(), container.Selected().PrivateKey, ""), subject, "", action);
+			ImportPfx(ChainValidator.Pfx(container.Selected().Encoded(), container.Selected().PrivateKey, ""), subject, "", action);
 		}
 		/// <summary>Imports an encoded certificate.</summary>
-		public void m(byte[] der, int action) {
+		public void ImportEncoded(byte[] der, int action) {
 			IntPtr added = IntPtr.Zero;
 			Certificates.CertificateUtils.AddEncodedCertificate(store, der, action, ref added);
 			if (added != IntPtr.Zero) WinSSL.CertFreeCertificateContext(added);
 		}
-		public override void y(byte[] certificate, string keyPassword, string csp, int keyType) {
+		public override void ImportSigned(byte[] certificate, string keyPassword, string csp, int keyType) {
 			string text = Encoding.ASCII.GetString(certificate);
-			m(text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate, 3);
+			ImportEncoded(text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate, 3);
 		}
-		public override void j(byte[] certData, string dataPassword, string subject) { f(certData, subject, dataPassword, 3); }
+		public override void Import(byte[] certData, string dataPassword, string subject) { ImportPfx(certData, subject, dataPassword, 3); }
 	}
 
 	/// <summary>A CryptoAPI key container (advapi32): opened by j, its handle K, its key of a spec by m (handle r). Windows only.</summary>

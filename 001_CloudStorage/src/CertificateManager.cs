@@ -716,32 +716,32 @@ internal sealed class CertificateManager: CharsetHolder {
 			WindowsCertStore store = new WindowsCertStore();
 			// The target store is opened with the manager's store password, while the container is
 			// imported with certPassword.
-			store.G(storeType, storeContent, password);
+			store.OpenStore(storeType, storeContent, password);
 			try {
 				if (container.IsPfx())
-					store.f(container.PfxData(), subject, certPassword, importCertAction);
+					store.ImportPfx(container.PfxData(), subject, certPassword, importCertAction);
 				else if (container.IsPemWithKey())
-					store.L(container.DataWithKey(), subject, importCertAction);
+					store.ImportPem(container.DataWithKey(), subject, importCertAction);
 				else if (container.IsCertificateOnly())
-					store.m(container.Encoded(), importCertAction);
+					store.ImportEncoded(container.Encoded(), importCertAction);
 				else
 					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
-				store.AP();
+				store.CloseStore();
 			}
 		}
 		else {
 			FileCertStore store = new FileCertStore();
-			store.G(storeType, storeContent, password);
+			store.OpenStore(storeType, storeContent, password);
 			try {
 				if (container.IsPfx())
-					store.j(container.DataWithKey(), certPassword, subject);
+					store.Import(container.DataWithKey(), certPassword, subject);
 				else if (container.IsPemWithKey() || container.IsCertificateOnly())
-					store.j(container.Encoded(), certPassword, subject);
+					store.Import(container.Encoded(), certPassword, subject);
 				else
 					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
-				store.AP();
+				store.CloseStore();
 			}
 		}
 	}
@@ -997,7 +997,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		string result = "";
 		CertificateStoreHandler store = certificate.D();
 		try {
-			result = store.A(sa, j, validityOffset, validityTime, signatureAlgorithm);
+			result = store.SignRequest(sa, j, validityOffset, validityTime, signatureAlgorithm);
 			if (!StringUtil2.IsNullOrEmpty(result))
 				return result;
 		} catch (Exception ex) {
@@ -1028,15 +1028,15 @@ internal sealed class CertificateManager: CharsetHolder {
 			LogInfo("Decoding signed CSR from PKCS#7 format.");
 
 			Pkcs7CertStore store7 = new Pkcs7CertStore();
-			store7.G(12, sa, "");
-			sa = store7.n();
+			store7.OpenStore(12, sa, "");
+			sa = store7.FirstEncoded();
 		}
 
 		try {
 			LogInfo("Importing signed CSR into current certificate store.");
-			store.y(sa, sb, csp, keyType);
+			store.ImportSigned(sa, sb, csp, keyType);
 		} finally {
-			store.AP();
+			store.CloseStore();
 		}
 
 		LogInfo("Successfully imported signed CSR into current certificate store.");
@@ -1210,9 +1210,9 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		CertificateStoreHandler store = OpenStore();
 		try {
-			store.Q(this);
+			store.ListCertificates(this);
 		} finally {
-			store.AP();
+			store.CloseStore();
 		}
 		return listOutput.ToString();
 	}
@@ -1236,7 +1236,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		else
 			throw new ApiException(271, "Store type not supported.");
 
-		store.G(storeType, storeContent, password);
+		store.OpenStore(storeType, storeContent, password);
 		LogInfo("Successfully opened certificate store.");
 		return store;
 	}
@@ -1322,7 +1322,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								if (store == null) {
 									store = new SystemCertStore();
-									store.G(6, StringUtil2.GetBytes(path), (string)null);
+									store.OpenStore(6, StringUtil2.GetBytes(path), (string)null);
 									KeyCacheEntry entry = new KeyCacheEntry();
 									entry.Store = store;
 									entry.Timestamp = fileInfo.I();
@@ -1342,7 +1342,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								try {
 									// A lookup that throws is treated the same as no match, so a
 									// bundle without this subject does not end validation.
-									trusted = store.A(cert.po(), CharsetHolder.awa);
+									trusted = store.FindCertificate(cert.po(), CharsetHolder.awa);
 								} catch {
 								}
 
@@ -1353,7 +1353,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								CertificateChainEntry issuer = null;
 								try {
-									issuer = store.A(cert.ph(), CharsetHolder.awa);
+									issuer = store.FindCertificate(cert.ph(), CharsetHolder.awa);
 								} catch {
 								}
 
@@ -1391,10 +1391,10 @@ internal sealed class CertificateManager: CharsetHolder {
 				for (int s = 0; s < storeTypes.Length; s++) {
 					bool found = false;
 					for (int n = 0; n < storeNames.Length; n++) {
-						fileStore.G(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
+						fileStore.OpenStore(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
 						try {
 							try {
-								CertificateChainEntry trusted = fileStore.A(root.po(), CharsetHolder.awa);
+								CertificateChainEntry trusted = fileStore.FindCertificate(root.po(), CharsetHolder.awa);
 								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(root.pj(), trusted.Encoded())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
@@ -1403,7 +1403,7 @@ internal sealed class CertificateManager: CharsetHolder {
 									break;
 								}
 
-								CertificateChainEntry issuer = fileStore.A(root.ph(), CharsetHolder.awa);
+								CertificateChainEntry issuer = fileStore.FindCertificate(root.ph(), CharsetHolder.awa);
 								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(root.pj(), issuer.Encoded())) {
 									errorStatus &= ~32;
 									found = true;
@@ -1414,7 +1414,7 @@ internal sealed class CertificateManager: CharsetHolder {
 						} finally {
 							// The same FileCertStore is reopened for each store and name, so it is
 							// closed after every attempt whether or not the lookup threw.
-							fileStore.AP();
+							fileStore.CloseStore();
 						}
 					}
 
@@ -1435,7 +1435,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	private byte[] ExportToPfx(string pfxPassword) {
 		CertificateStoreHandler store = certificate.D();
 		if (store is WindowsCertStore || store is FileCertStore)
-			return store.X(pfxPassword);
+			return store.Export(pfxPassword);
 
 		throw new ApiException(288, "Cannot export certificate to PFX.");
 	}

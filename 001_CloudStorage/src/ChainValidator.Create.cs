@@ -422,13 +422,13 @@ namespace CloudStorage {
 				foreach (string name in new[] { "MY", "ROOT", "CA" }) {
 					var store = new FileCertStore();
 					try {
-						store.G(type, StringUtil2.GetBytes(name), "");
+						store.OpenStore(type, StringUtil2.GetBytes(name), "");
 						CertEntry hit = store.FindByThumbprint(search) ?? store.FindEntry(search, null);
 						if (hit == null) continue;
 						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;
 						return new CertificateHandle(type, name, "", hit.SubjectName());
 					} catch (ApiException) {
-					} finally { store.AP(); }
+					} finally { store.CloseStore(); }
 				}
 			throw new ApiException(271, "Certificate not found: " + search);
 		}

@@ -201,7 +201,7 @@ namespace CloudStorage {
 			CertificateStoreHandler s = certStore as CertificateStoreHandler;
 			if (s != null) return s;
 			s = new NativeCertStore();
-			s.G(9, pj(), "");
+			s.OpenStore(9, pj(), "");
 			return s;
 		}
 		/// <summary>Closes the certificate's store.</summary>
