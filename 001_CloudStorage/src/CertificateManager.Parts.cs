@@ -314,26 +314,26 @@ namespace CloudStorage {
 		private IntPtr provider = IntPtr.Zero, key = IntPtr.Zero;
 
 		/// <summary>The provider type of a CSP name (PROV_RSA_FULL 1, PROV_DSS_DH 13, PROV_RSA_AES 24); the name is kept.</summary>
-		public static uint g(ref string csp) {
+		public static uint ProviderType(ref string csp) {
 			string name = csp ?? "";
 			if (name.IndexOf("DSS", StringComparison.OrdinalIgnoreCase) >= 0) return 13;
 			if (name.IndexOf("AES", StringComparison.OrdinalIgnoreCase) >= 0) return 24;
 			return 1;
 		}
 		/// <summary>Opens a container of the CSP (null: the default container; type 0: the CSP's own type).</summary>
-		public void j(string csp, string container, uint flags) {
+		public void Open(string csp, string container, uint flags) {
 			string name = csp;
-			uint type = g(ref name);
+			uint type = ProviderType(ref name);
 			if (!WinSSL.CryptAcquireContext(ref provider, container, name, type, flags))
 				throw new ApiException(221, "Cannot open key container: " + NSSystem.FormatLastError());
 		}
-		public IntPtr K() { return provider; }
+		public IntPtr Handle() { return provider; }
 		/// <summary>Gets the key of a spec (1 exchange, 2 signature).</summary>
-		public bool m(int keySpec) {
+		public bool GetUserKey(int keySpec) {
 			if (key != IntPtr.Zero) { WinSSL.CryptDestroyKey(key); key = IntPtr.Zero; }
 			return WinSSL.CryptGetUserKey(provider, (uint)keySpec, ref key);
 		}
-		public IntPtr r() { return key; }
+		public IntPtr KeyHandle() { return key; }
 		public void Dispose() {
 			if (key != IntPtr.Zero) WinSSL.CryptDestroyKey(key);
 			if (provider != IntPtr.Zero) WinSSL.CryptReleaseContext(provider, 0);
@@ -360,10 +360,10 @@ namespace CloudStorage {
 
 		public Pkcs11Provider(object owner, object syncRoot) { this.syncRoot = syncRoot ?? new object(); }
 
-		public string J() { return path; }
+		public string LibraryPath() { return path; }
 		/// <summary>Sets the library's path; a different one closes the library loaded.</summary>
-		public void E(string value) {
-			if (value != path) W();
+		public void SetLibraryPath(string value) {
+			if (value != path) Close();
 			path = value ?? "";
 		}
 		private IPkcs11Library Library() {
@@ -377,14 +377,14 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>True when a slot event (a token inserted or removed) happened since the last check.</summary>
-		public bool K() {
+		public bool SlotEventOccurred() {
 			bool occurred;
 			ulong slot;
 			Library().WaitForSlotEvent(WaitType.NonBlocking, out occurred, out slot);
 			return occurred;
 		}
 		/// <summary>Reads the slots that hold a token.</summary>
-		public void I() {
+		public void ReadSlots() {
 			slots.Clear();
 			foreach (ISlot slot in Library().GetSlotList(SlotsType.WithTokenPresent)) {
 				ISlotInfo info = slot.GetSlotInfo();
@@ -392,11 +392,11 @@ namespace CloudStorage {
 				slots.Add(new Equipment((int)info.SlotId, info.SlotDescription, info.ManufacturerId, info.SlotFlags.TokenPresent, token.Model, token.Label, token.SerialNumber));
 			}
 		}
-		public List<Equipment> q() { return slots; }
+		public List<Equipment> Slots() { return slots; }
 		public ulong SlotId() { return slotId; }
 		/// <summary>Loads the library of a path and logs in to the first token with the PIN.</summary>
-		public void N(string libraryPath, string pin) {
-			E(libraryPath);
+		public void Login(string libraryPath, string pin) {
+			SetLibraryPath(libraryPath);
 			List<ISlot> tokens = Library().GetSlotList(SlotsType.WithTokenPresent);
 			if (tokens.Count == 0) throw new ApiException(271, "No PKCS#11 token present.");
 			slotId = tokens[0].SlotId;
@@ -404,7 +404,7 @@ namespace CloudStorage {
 			if (!string.IsNullOrEmpty(pin)) session.Login(CKU.CKU_USER, pin);
 		}
 		/// <summary>The token's X.509 certificates.</summary>
-		public ObjectList2 e() {
+		public ObjectList2 Certificates() {
 			if (session == null) throw new ApiException(272, "No PKCS#11 session is open.");
 			var result = new ObjectList2();
 			var search = new List<IObjectAttribute> { factories.ObjectAttributeFactory.Create(CKA.CKA_CLASS, CKO.CKO_CERTIFICATE) };
@@ -415,7 +415,7 @@ namespace CloudStorage {
 			return result;
 		}
 		/// <summary>Closes the session and the library.</summary>
-		public void W() {
+		public void Close() {
 			lock (syncRoot) {
 				if (session != null) { try { session.Logout(); } catch (Pkcs11Exception) { } session.Dispose(); session = null; }
 				if (library != null) { library.Dispose(); library = null; }

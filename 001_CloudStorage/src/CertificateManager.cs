@@ -449,17 +449,17 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (pkcs11 == null)
 				pkcs11 = new Pkcs11Provider(null, this.awr);
 
-			if (coll.IsQuery()) return pkcs11.J();
-			pkcs11.E(coll.GetValue());
+			if (coll.IsQuery()) return pkcs11.LibraryPath();
+			pkcs11.SetLibraryPath(coll.GetValue());
 		} else if (coll.Matches("PKCS11CheckSlotEvent")) {
 			if (pkcs11 == null) return "";
-			return pkcs11.K().ToString();
+			return pkcs11.SlotEventOccurred().ToString();
 		} else if (coll.Matches("PKCS11ListSlots")) {
 			if (pkcs11 == null) return "";
-			pkcs11.I();
+			pkcs11.ReadSlots();
 			string result = "";
 			{
-				List<Equipment> _items = pkcs11.q();
+				List<Equipment> _items = pkcs11.Slots();
 				var _len = _items.Count;
 				for (var _idx = 0; _idx < _len; _idx++)
 				{ Equipment item = _items[_idx];
@@ -866,7 +866,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	internal async Task DeleteKeysetAsync(string sa) {
 		string curve_name = csp;
-		uint dwFlags = CryptoProviderHandle.g(ref curve_name);
+		uint dwFlags = CryptoProviderHandle.ProviderType(ref curve_name);
 
 		if (IsSystemStoreAvailable()) {
 			IntPtr hProv = IntPtr.Zero;
@@ -1051,19 +1051,19 @@ internal sealed class CertificateManager: CharsetHolder {
 			int szNameLen = szName.Length - 1;
 			listOutput = new StringWriter();
 			CryptoProviderHandle provInfo = new CryptoProviderHandle();
-			provInfo.j(csp, null, dwType);
+			provInfo.Open(csp, null, dwType);
 			string provName = "";
 			// Flag 1 on the first call starts the enumeration; after that, 0 continues it.
 			// szNameLen starts one byte short of the buffer, which leaves space for a terminating
 			// zero.
-			while (nsoftware.Sys.Internal.Public.WinSSL.CryptGetProvParam(provInfo.K(), 2u, szName, ref szNameLen, dwFlags)) {
+			while (nsoftware.Sys.Internal.Public.WinSSL.CryptGetProvParam(provInfo.Handle(), 2u, szName, ref szNameLen, dwFlags)) {
 				v();
 				dwFlags = 0;
 				provName = GetNullTerminatedString(szName);
 				szNameLen = szName.Length - 1;
 				CryptoProviderHandle keyContInfo = new CryptoProviderHandle();
 				try {
-					keyContInfo.j(csp, provName, 0u);
+					keyContInfo.Open(csp, provName, 0u);
 					AddKeyContainerInfo(keyContInfo, 1, provName);
 					AddKeyContainerInfo(keyContInfo, 2, provName);
 				} catch {
@@ -1106,17 +1106,17 @@ internal sealed class CertificateManager: CharsetHolder {
 	}
 
 	internal void AddKeyContainerInfo(CryptoProviderHandle provider, int keySpec, string containerName) {
-		if (provider.m(keySpec) && provider.r() != IntPtr.Zero) {
+		if (provider.GetUserKey(keySpec) && provider.KeyHandle() != IntPtr.Zero) {
 			int keyLen = 0;
 			byte[] buffer = new byte[1000];
 			int bufferLength = buffer.Length;
 			string algorithm = "";
-			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 7u, buffer, ref bufferLength, 0u))
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.KeyHandle(), 7u, buffer, ref bufferLength, 0u))
 				algorithm = nsoftware.Sys.Internal.Public.CertLib.TransAlg(nsoftware.Sys.Internal.Public.WinSSL.CryptFindOIDInfoReturnString(3u, buffer, 0));
 
 			// bufferLength is not reset after the algorithm query, so this call reuses whatever
 			// length that query left behind.
-			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.r(), 9u, buffer, ref bufferLength, 0u))
+			if (nsoftware.Sys.Internal.Public.WinSSL.CryptGetKeyParam(provider.KeyHandle(), 9u, buffer, ref bufferLength, 0u))
 				keyLen = BitConverter.ToInt32(buffer, 0);
 
 			WriteKeyListEntry(containerName, keySpec, algorithm, keyLen);
@@ -1139,7 +1139,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		// time defaults are reset.
 		SetHashedPassword(DateTime.Now.Ticks.ToString());
 		if (pkcs11 != null)
-			pkcs11.W();
+			pkcs11.Close();
 	}
 
 	internal async Task<string> ListCurrentUserStoresAsync()
@@ -1196,14 +1196,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (storeType == 20) {
 			Pkcs11Provider provider = new Pkcs11Provider(null, new object());
 			try {
-				provider.N(StringUtil2.Vm(storeContent), password);
-				ObjectList2 certs = provider.e();
+				provider.Login(StringUtil2.Vm(storeContent), password);
+				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.C(); i++) {
 					CertificateHandle cert = (CertificateHandle)certs.C(i);
 					WriteCertListEntry(cert.F(), cert.po(), cert.ph(), cert.vc(), cert.pG());
 				}
 			} finally {
-				provider.W();
+				provider.Close();
 			}
 			return listOutput.ToString();
 		}

@@ -174,8 +174,8 @@ namespace CloudStorage {
 			var provider = new Pkcs11Provider(null, null);
 			try {
 				string path = StringUtil2.Vm(store).Trim();
-				provider.N(path, password);
-				ObjectList2 certs = provider.e();
+				provider.Login(path, password);
+				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.C() && entry == null; i++) {
 					CertificateHandle c = (CertificateHandle)certs.C(i);
 					if (subject == "*" || subject.Length == 0 || string.Equals(c.po(), subject, StringComparison.OrdinalIgnoreCase)) entry = c.entry;
@@ -183,7 +183,7 @@ namespace CloudStorage {
 				if (entry == null) throw new ApiException(271, "Certificate not found: " + subject);
 				U()["PKCS11_DLL_PATH"] = path;
 				U()["PKCS11_SLOT_ID"] = (int)provider.SlotId();
-			} finally { provider.W(); }
+			} finally { provider.Close(); }
 		}
 
 		// ---- CertificateManager's names ----
