@@ -115,8 +115,8 @@ namespace CloudStorage {
 			foreach (CertExtension ext in extensions) {
 				if (ext.GetName() != "2.5.29.15") continue;
 				var bits = new KeyUsageBitString();
-				bits.H(ext.GetValue());
-				return CertHelper.tb(bits.g.Length == 0 ? 0 : bits.g[0]);
+				bits.Parse(ext.GetValue());
+				return CertHelper.KeyUsageText(bits.Bytes.Length == 0 ? 0 : bits.Bytes[0]);
 			}
 			return "";
 		}

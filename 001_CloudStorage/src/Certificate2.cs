@@ -423,7 +423,7 @@ namespace CloudStorage {
 							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 						}
 					}
-					CertHelper.H(this, pem, chain);
+					CertHelper.AddPemChain(this, pem, chain);
 					return (Certificate2[])chain.ToArray(typeof(Certificate2));
 				}
 				catch (Exception ex)
@@ -458,7 +458,7 @@ namespace CloudStorage {
 		}
 		public byte[] GetExportBytes()
 		{
-			if (CertHelper.pui != 1) return GetCertBytes(); else return GetPemBytes();
+			if (CertHelper.ExportFormat != 1) return GetCertBytes(); else return GetPemBytes();
 		}
 		public byte[] GetCertBytes()
 		{
@@ -539,18 +539,18 @@ namespace CloudStorage {
 			if (value != null && value.Length != 0)
 			{
 				AltNameList altNames = new AltNameList();
-				altNames.H(value);
-				for (int index = 0; index < altNames.v(); index++)
+				altNames.Parse(value);
+				for (int index = 0; index < altNames.Count(); index++)
 				{
-					GeneralName name = (GeneralName)altNames.e(index);
-					if ((object)name.x != null)
+					GeneralName name = (GeneralName)altNames.At(index);
+					if ((object)name.Text != null)
 					{
 						if (names.Length > 0)
 						{
 							names += ", ";
 						}
 
-						names += name.x;
+						names += name.Text;
 					}
 				}
 			}
@@ -561,15 +561,15 @@ namespace CloudStorage {
 			byte[] value = this.GetExtension("2.5.29.17");
 			if (value != null && value.Length != 0)
 			{
-				return CertHelper.eu(value);
+				return CertHelper.AltNamesText(value);
 			}
 			else return "";
 		}
 
 		public void SetSubjectAltNames(string names)
 		{
-			AltNameList altNames = CertHelper.ea(names);
-			this.SetExtension("2.5.29.17", altNames.p());
+			AltNameList altNames = CertHelper.ParseAltNames(names);
+			this.SetExtension("2.5.29.17", altNames.Encode());
 		}
 		public byte[] GetExtension(string oid)
 		{
@@ -667,7 +667,7 @@ namespace CloudStorage {
 					Asn1Node description = root.Child(index);
 					string method = description.Child(0).DottedOid();
 					GeneralName location = new GeneralName();
-					location.H(description.Child(1).Der);
+					location.Parse(description.Child(1).Der);
 					access.Add(method);
 					access.Add(location);
 				}
@@ -678,7 +678,7 @@ namespace CloudStorage {
 		public string GetExtendedKeyUsage()
 		{
 			byte[] value = this.GetExtension("2.5.29.37");
-			return CertHelper.tQ(value);
+			return CertHelper.ExtendedKeyUsageText(value);
 		}
 
 		public void SetExtendedKeyUsage(string usage)
@@ -687,7 +687,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
 			}
-			this.SetExtension("2.5.29.37", CertHelper.tX(usage));
+			this.SetExtension("2.5.29.37", CertHelper.EncodeExtendedKeyUsage(usage));
 		}
 
 		public string GetIssuer()
@@ -797,11 +797,11 @@ namespace CloudStorage {
 
 		public string GetPrivateKeyString()
 		{
-			if (CertHelper.pui != 1) return GetPrivateKeyBlob(); else return GetPrivateKeyXml();
+			if (CertHelper.ExportFormat != 1) return GetPrivateKeyBlob(); else return GetPrivateKeyXml();
 		}
 		public string GetPublicKeyString()
 		{
-			if (CertHelper.pui != 1) return GetPublicKeyBlob(); else return GetPublicKeyXml();
+			if (CertHelper.ExportFormat != 1) return GetPublicKeyBlob(); else return GetPublicKeyXml();
 		}
 
 		public string GetPrivateKeyBlob()
@@ -835,7 +835,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return CertHelper.F(this, true);
+				return CertHelper.KeyXml(this, true);
 			}
 		}
 		public string GetPublicKeyXml()
@@ -846,7 +846,7 @@ namespace CloudStorage {
 			}
 			else
 			{
-				return CertHelper.F(this, false);
+				return CertHelper.KeyXml(this, false);
 			}
 		}
 
@@ -969,7 +969,7 @@ namespace CloudStorage {
 
 		public string GetKeyUsageNames()
 		{
-			return CertHelper.tb(this.GetKeyUsageBits());
+			return CertHelper.KeyUsageText(this.GetKeyUsageBits());
 		}
 
 		public void SetKeyUsageNames(string names)
@@ -978,7 +978,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(202, "This property may not be set when a certificate is loaded.");
 			}
-			this.SetKeyUsageBits(CertHelper.tw(names));
+			this.SetKeyUsageBits(CertHelper.KeyUsageFlags(names));
 		}
 		public int GetKeyUsageBits()
 		{
@@ -990,8 +990,8 @@ namespace CloudStorage {
 			else
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
-				usage.H(value);
-				int bits = ByteArrayHelper.K(usage.g, 0, usage.g.Length);
+				usage.Parse(value);
+				int bits = ByteArrayHelper.K(usage.Bytes, 0, usage.Bytes.Length);
 				return bits & 255;
 			}
 		}
@@ -1004,8 +1004,8 @@ namespace CloudStorage {
 			if (bits > 0)
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
-				usage.g = ByteArrayHelper.S(bits, 2);
-				this.SetExtension("2.5.29.15", usage.p());
+				usage.Bytes = ByteArrayHelper.S(bits, 2);
+				this.SetExtension("2.5.29.15", usage.Encode());
 			}
 			else
 			{

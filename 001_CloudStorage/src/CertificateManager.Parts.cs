@@ -45,7 +45,7 @@ namespace CloudStorage {
 		public byte[] Encode() {
 			byte[] bits = (byte[])Flags.Clone();
 			Array.Reverse(bits);
-			return new KeyUsageBitString { g = bits }.p();
+			return new KeyUsageBitString { Bytes = bits }.Encode();
 		}
 	}
 

@@ -30,8 +30,8 @@ namespace CloudStorage {
 		public static int QQ(byte[] keyUsage) {
 			if (keyUsage == null || keyUsage.Length == 0) return 0;
 			var bits = new KeyUsageBitString();
-			bits.H(keyUsage);
-			return (bits.g.Length > 0 ? bits.g[0] : 0) | (bits.g.Length > 1 ? bits.g[1] << 8 : 0);
+			bits.Parse(keyUsage);
+			return (bits.Bytes.Length > 0 ? bits.Bytes[0] : 0) | (bits.Bytes.Length > 1 ? bits.Bytes[1] << 8 : 0);
 		}
 		/// <summary>The usage names of flags ("digitalSignature, keyEncipherment").</summary>
 		public static string QM(int flags) {
@@ -59,9 +59,9 @@ namespace CloudStorage {
 		/// <summary>The subjectAltName value as text ("a, b").</summary>
 		public static string et(byte[] altNames) {
 			var list = new AltNameList();
-			list.H(altNames);
+			list.Parse(altNames);
 			var names = new List<string>();
-			for (int i = 0; i < list.v(); i++) if (list.e(i).x != null) names.Add(list.e(i).x);
+			for (int i = 0; i < list.Count(); i++) if (list.At(i).Text != null) names.Add(list.At(i).Text);
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>A subjectAltName extension of names ("host, a@b.c, 10.0.0.1, https://x"; "DNS:", "IP:", "EMAIL:", "URI:" prefixes taken too).</summary>
@@ -78,10 +78,10 @@ namespace CloudStorage {
 				else if (prefix == "EMAIL" || n.IndexOf('@') > 0) name.Kind = 1;
 				else if (prefix == "URI" || n.IndexOf("://", StringComparison.Ordinal) > 0) name.Kind = 6;
 				else name.Kind = 2;
-				name.x = n;
+				name.Text = n;
 				list.Add(name);
 			}
-			return new CertificateExtension(list.p());
+			return new CertificateExtension(list.Encode());
 		}
 
 		/// <summary>The content of a file.</summary>

@@ -73,9 +73,9 @@ namespace CloudStorage {
 			byte[] value = Extension("2.5.29.17");
 			if (value.Length == 0) return "";
 			var list = new AltNameList();
-			list.H(value);
+			list.Parse(value);
 			var names = new List<string>();
-			for (int i = 0; i < list.v(); i++) if (list.e(i).x != null) names.Add(list.e(i).x);
+			for (int i = 0; i < list.Count(); i++) if (list.At(i).Text != null) names.Add(list.At(i).Text);
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>The DER encoding.</summary>
@@ -115,7 +115,7 @@ namespace CloudStorage {
 		/// <summary>The chain to send with the certificate: the certificate, then each issuer found in its store or in the extra PEM certificates.</summary>
 		public CertificateHandle[] l(string extraCertificates) {
 			var pool = Entries();
-			foreach (string pem in CertHelper.Qe(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.Qv(pem, "CERTIFICATE")));
+			foreach (string pem in CertHelper.SplitPem(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.Qv(pem, "CERTIFICATE")));
 			var chain = new List<CertificateHandle> { this };
 			CertEntry current = entry;
 			for (int depth = 0; depth < 10 && current != null && !StringUtil2.mg(current.SubjectDer(), current.IssuerDer()); depth++) {
@@ -157,9 +157,9 @@ namespace CloudStorage {
 			Asn1Node root = new Asn1Node(value);
 			for (int i = 0; i < root.ChildCount(); i++) {
 				var name = new GeneralName();
-				name.H(root.Child(i).Child(1).Der);
+				name.Parse(root.Child(i).Child(1).Der);
 				list.Add(root.Child(i).Child(0).DottedOid());
-				list.Add(new AccessDescription { W = name.x ?? "" });
+				list.Add(new AccessDescription { W = name.Text ?? "" });
 			}
 			return list;
 		}
@@ -375,7 +375,7 @@ namespace CloudStorage {
 		public static ServerKey S(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
 		public static ServerKey n(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
 		/// <summary>The PEM certificates of a text.</summary>
-		public static string[] SplitCertificates(string text) { return CertHelper.Qe(text); }
+		public static string[] SplitCertificates(string text) { return CertHelper.SplitPem(text); }
 		public static string[] Qw(string text) { return SplitCertificates(text); }
 		/// <summary>Verifies a certificate and its chain (see C).</summary>
 		public static uint Verify(CertificateHandle certificate, ObjectList2 chain, string host, string usage, int flags, string crl, string ocsp, string[] trusted, string[] extra, int options) {
@@ -402,7 +402,7 @@ namespace CloudStorage {
 			return false;
 		}
 		/// <summary>An extendedKeyUsage value as comma-separated OIDs.</summary>
-		public static string Qv(byte[] data) { return CertHelper.tQ(data); }
+		public static string Qv(byte[] data) { return CertHelper.ExtendedKeyUsageText(data); }
 		/// <summary>DER data as PEM text of a certificate.</summary>
 		public static string CertificatePem(byte[] data) { return StringUtil2.GetString(StringUtil2.b(data, "CERTIFICATE")); }
 		/// <summary>The DER data of a PEM block with a label.</summary>
@@ -414,7 +414,7 @@ namespace CloudStorage {
 			return Convert.FromBase64String(text.Substring(b + begin.Length, e - b - begin.Length).Replace("\r", "").Replace("\n", "").Trim());
 		}
 		/// <summary>An extendedKeyUsage value from comma-separated OIDs.</summary>
-		public static byte[] Qe(string text) { return CertHelper.tX(text); }
+		public static byte[] Qe(string text) { return CertHelper.EncodeExtendedKeyUsage(text); }
 
 		/// <summary>True when a public key verifies a signature (RSA PKCS#1 v1.5 or ECDSA) over data.</summary>
 		public static bool VerifySignature(byte[] data, string signatureOid, byte[] signature, PublicKeyInfo key) {

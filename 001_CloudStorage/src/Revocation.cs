@@ -128,7 +128,7 @@ namespace CloudStorage {
 			CertEntry current = chain.Entry();
 			if (current == null) return 1;
 			if (!string.IsNullOrEmpty(usage)) {
-				string eku = CertHelper.tQ(Extension(current, "2.5.29.37"));
+				string eku = CertHelper.ExtendedKeyUsageText(Extension(current, "2.5.29.37"));
 				if (eku.Length > 0 && eku.IndexOf(usage, StringComparison.Ordinal) < 0) return 3;
 			}
 			var pool = new List<CertEntry>(chain.Entries());

@@ -642,11 +642,11 @@ namespace CloudStorage {
                             if (_Retcode == 0 &&
                                     (cert_options.W > 0 || cert_options.l > 0)) {
                                 int check_flags = cert_options.v();
-                                string[] pa1 = CertHelper.Qe(chain_str);
+                                string[] pa1 = CertHelper.SplitPem(chain_str);
                                 Certificate2 leaf_cert = new Certificate2(7, pa1[0], "", subject);
                                 string[] dummyS1 = new string[1];
                                 string[] dummyS2 = new string[1];
-                                uint err_chain1 = CertHelper.n(leaf_cert, new ObjectList(),
+                                uint err_chain1 = CertHelper.Verify(leaf_cert, new ObjectList(),
                                         chain_str, "", 0, "", "", dummyS1,
                                         dummyS2, check_flags);
                                 if (err_chain1 == 0) {
@@ -670,7 +670,7 @@ namespace CloudStorage {
                             }
                             if (check_ca_file) {
                                 int i;
-                                string[] vd2 = CertHelper.Qe(chain_str);
+                                string[] vd2 = CertHelper.SplitPem(chain_str);
                                 Certificate2 leaf_cert = new Certificate2(7, vd2[0], "", "*");
                                 ObjectList ca_list = new ObjectList();
                                 for (i = 1; i < vd2.Length; i++) {
@@ -678,7 +678,7 @@ namespace CloudStorage {
                                 }
                                 string[] dummyS1 = new string[1];
                                 string[] dummyS2 = new string[1];
-                                uint err_chain1 = CertHelper.n(leaf_cert, ca_list,
+                                uint err_chain1 = CertHelper.Verify(leaf_cert, ca_list,
                                         ca_file, "", 0, "", "", dummyS1,
                                         dummyS2,
                                         cert_options.v());
