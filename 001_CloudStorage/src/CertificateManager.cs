@@ -83,7 +83,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	internal void SetCertificate(CertificateHandle v) {
 		certificate = v;
 		if (v != null)
-			certExtensions = v.pq();
+			certExtensions = v.Extensions();
 	}
 	internal void SetStoreType(int v) {
 		storeType = v;
@@ -192,7 +192,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return GetKeyType().ToString();
 			SetKeyType(coll.GetInt());
 		} else if (coll.Matches("CertFriendlyName")) {
-			if (coll.IsQuery()) return (certificate != null) ? certificate.pU() : "";
+			if (coll.IsQuery()) return (certificate != null) ? certificate.FriendlyName() : "";
 		} else if (coll.Matches("CertificateOutputFormat")) {
 			if (coll.IsQuery()) return outputFormat;
 			outputFormat = coll.GetValue();
@@ -234,19 +234,19 @@ internal sealed class CertificateManager: CharsetHolder {
 				// With a certificate loaded, usage is read from and written to it. Without one,
 				// the value lives in the pending custom extension list under the key-usage OID
 				// 2.5.29.15.
-				var usage_bytes = certificate != null ? certificate.S("2.5.29.15") : GetExtension("2.5.29.15");
+				var usage_bytes = certificate != null ? certificate.ExtensionValue("2.5.29.15") : GetExtension("2.5.29.15");
 				return ChainValidator.QQ(usage_bytes).ToString();
 			}
 
 			if (certificate != null) {
-				var state = certificate.o();
+				var state = certificate.IsWritable();
 				try {
 					// The certificate's writable state is switched on only for this edit and
 					// restored in finally, so a failed setter does not leave it editable.
-					certificate.C(true);
-					certificate.g(coll.GetInt());
+					certificate.SetWritable(true);
+					certificate.SetKeyUsage(coll.GetInt());
 				} finally {
-					certificate.C(state);
+					certificate.SetWritable(state);
 				}
 			} else {
 				byte[] smime;
@@ -264,17 +264,17 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 		} else if (coll.Matches("CertUsage")) {
 			if (coll.IsQuery()) {
-				var usage_bytes = this.certificate != null ? this.certificate.S("2.5.29.15") : this.GetExtension("2.5.29.15");
+				var usage_bytes = this.certificate != null ? this.certificate.ExtensionValue("2.5.29.15") : this.GetExtension("2.5.29.15");
 				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
 			}
 
 			if (this.certificate != null) {
-				var state = this.certificate.o();
+				var state = this.certificate.IsWritable();
 				try {
-					this.certificate.C(true);
-					this.certificate.T(coll.GetValue());
+					this.certificate.SetWritable(true);
+					this.certificate.SetKeyUsageNames(coll.GetValue());
 				} finally {
-					this.certificate.C(state);
+					this.certificate.SetWritable(state);
 				}
 			} else {
 				byte[] smime;
@@ -292,17 +292,17 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 		} else if (coll.Matches("SubjectAltNames") || coll.Matches("CertSubjectAltNames")) {
 			if (coll.IsQuery()) {
-				byte[] v = certificate != null ? certificate.S("2.5.29.17") : GetExtension("2.5.29.17");
+				byte[] v = certificate != null ? certificate.ExtensionValue("2.5.29.17") : GetExtension("2.5.29.17");
 				return (v == null) ? "" : ChainValidator.et(v);
 			}
 			else {
 				if (certificate != null) {
-					var state = certificate.o();
+					var state = certificate.IsWritable();
 					try {
-						certificate.C(true);
-						certificate.Y(coll.GetValue());
+						certificate.SetWritable(true);
+						certificate.SetSubjectAltNames(coll.GetValue());
 					} finally {
-						certificate.C(state);
+						certificate.SetWritable(state);
 					}
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
@@ -313,56 +313,56 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 		} else if (coll.Matches("CertExtendedKeyUsage")) {
 			if (coll.IsQuery()) {
-				byte[] data = certificate != null ? certificate.S("2.5.29.37") : GetExtension("2.5.29.37");
+				byte[] data = certificate != null ? certificate.ExtensionValue("2.5.29.37") : GetExtension("2.5.29.37");
 				return ChainValidator.Qv(data);
 			}
 
 			if (certificate != null) {
-				var state = certificate.o();
+				var state = certificate.IsWritable();
 				try {
-					certificate.C(true);
-					certificate.o(coll.GetValue());
+					certificate.SetWritable(true);
+					certificate.SetExtendedKeyUsage(coll.GetValue());
 				} finally {
-					certificate.C(state);
+					certificate.SetWritable(state);
 				}
 			} else {
 				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
-			return ((certificate != null) && (certificate.vh())).ToString();
+			return ((certificate != null) && (certificate.HasPrivateKey())).ToString();
 		} else if (coll.Matches("ExportedCert")) {
 			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
 			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("JWKAlgorithm")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_alg");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_alg");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_alg", coll.GetValue());
+			CollectionUtil.j(certificate.Attributes(), "JWK_2_alg", coll.GetValue());
 		} else if (coll.Matches("JWKKeyId")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_kid");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_kid");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_kid", coll.GetValue());
+			CollectionUtil.j(certificate.Attributes(), "JWK_2_kid", coll.GetValue());
 		} else if (coll.Matches("JWKKeyOps")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_1_key_ops");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_1_key_ops");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_1_key_ops", coll.GetValue());
+			CollectionUtil.j(certificate.Attributes(), "JWK_1_key_ops", coll.GetValue());
 		} else if (coll.Matches("JWKUse")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.U(), "JWK_2_use");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_use");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.U(), "JWK_2_use", coll.GetValue());
+			CollectionUtil.j(certificate.Attributes(), "JWK_2_use", coll.GetValue());
 		} else if (coll.Matches("JWKExportX5C")) {
 			if (coll.IsQuery()) return Convert.ToString(jwkExportX5c);
 			this.jwkExportX5c = coll.GetBool();
@@ -438,10 +438,10 @@ internal sealed class CertificateManager: CharsetHolder {
 			wE.ChangeValue(StringUtil2.Vx(coll.GetValue()));
 		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
-				return certificate.vB();
+				return certificate.KeyThumbprint();
 		} else if (coll.Matches("X509SignatureAlgorithm") && coll.IsQuery()) {
 			if (certificate != null)
-				return certificate.vG();
+				return certificate.KeyAlgorithm();
 		} else if (coll.Matches("SearchMachineStore")) {
 			if (coll.IsQuery()) return Convert.ToString(searchMachineStore);
 			searchMachineStore = coll.GetBool();
@@ -473,8 +473,8 @@ internal sealed class CertificateManager: CharsetHolder {
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
 			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
-			string resultPath = (string)CollectionUtil.D(certs.U(), "PKCS11_DLL_PATH");
-			int resultId = (int)CollectionUtil.D(certs.U(), "PKCS11_SLOT_ID");
+			string resultPath = (string)CollectionUtil.D(certs.Attributes(), "PKCS11_DLL_PATH");
+			int resultId = (int)CollectionUtil.D(certs.Attributes(), "PKCS11_SLOT_ID");
 			return resultPath + ";" + resultId;
 		} else {
 			string resval = await base.ProcessCommandAsync(coll);
@@ -495,16 +495,16 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		Hashtable ht = new Hashtable();
 		if (StringUtil2.EqualsIgnoreCase("JWK", ext))
-			ht.Add("CertAttrs", certificate.U());
+			ht.Add("CertAttrs", certificate.Attributes());
 
 		if (certComment.Length > 0)
 			ht.Add("Comment", certComment);
 
 		try {
 			if (StringUtil2.EqualsIgnoreCase("P7B", ext))
-				exportedContent = certificate.pc();
+				exportedContent = certificate.Pkcs7();
 			else
-				exportedContent = ChainValidator.E(certificate.Z(), ext, false, "", ht);
+				exportedContent = ChainValidator.E(certificate.Container(), ext, false, "", ht);
 
 		}
 		catch (ApiException ex) {
@@ -571,7 +571,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Creating PFX certificate and setting it to the Certificate property.");
 				// Custom extensions, when any are defined, take priority over the extensions read
 				// from the currently loaded certificate.
-				byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+				byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 				if (storeType == 1 || storeType == 0) {
 					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -613,13 +613,13 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tSerial Number: " + j +
 					"\n\tValidity Offset: " + validityOffset +
 					"\n\tValidity Time: " + validityTime +
-					"\n\tIssuer Subject: " + certificate.po() +
+					"\n\tIssuer Subject: " + certificate.SubjectName() +
 					"\n\tCSP: " + csp +
 					"\n\tKey Length: " + keyLength +
 					"\n\tSignature Algorithm: " + signatureAlgorithm);
 		if (storeType == 0 || storeType == 1) {
 			LogInfo("Issuing certificate and setting it to the Certificate property.");
-			byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, certificate, certificate.q(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+			byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 
 			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -640,7 +640,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (certificate == null)
 			throw new ApiException(272, "A certificate must be specified prior to this operation.");
 
-		certificate.l();
+		certificate.CloseStore();
 		SetCertificate(null);
 	}
 
@@ -753,7 +753,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		var _exportFormat = exportFormat;
 
 		var exportKey = exportPrivateKey;
-		var exportCertificate = certificate.Z();
+		var exportCertificate = certificate.Container();
 
 		LogInfo("Exporting certificate: " +
 					"\n\tExport Format: " + _exportFormat +
@@ -769,7 +769,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			Hashtable ht = new Hashtable();
 			if (StringUtil2.EqualsIgnoreCase("JWK", _exportFormat)) {
 				if (jwkExportX5c == true) {
-					CertificateHandle[] certChain = certificate.pm();
+					CertificateHandle[] certChain = certificate.StoreCertificates();
 					if (certChain != null && certChain.Length > 0) {
 						string json_x5c = "[";
 						for (int cc_indx = 0; cc_indx < certChain.Length; cc_indx++) {
@@ -778,35 +778,35 @@ internal sealed class CertificateManager: CharsetHolder {
 							if (cc_indx > 0)
 								json_x5c += ", ";
 
-							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].pj(), false));
+							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].Encoded(), false));
 
 							json_x5c += "\"" + base64EncodedCertificate + "\"";
 						}
 						json_x5c += "]";
 
-						CollectionUtil.j(certificate.U(), "JWK_6_x5c", json_x5c);
+						CollectionUtil.j(certificate.Attributes(), "JWK_6_x5c", json_x5c);
 					}
 				}
 
 				String result = "";
-				IEnumerator _items = CollectionUtil.p(certificate.U());
+				IEnumerator _items = CollectionUtil.p(certificate.Attributes());
 				while (_items.MoveNext()) {
 					// Attribute keys carry a 6-character prefix such as "JWK_2_", which is
 					// stripped for the log.
 					String txt = ((string)_items.Current).Substring(6);
-					result += "\n\t" + txt + ": " + CollectionUtil.D(certificate.U(), _items.Current)?.ToString();
+					result += "\n\t" + txt + ": " + CollectionUtil.D(certificate.Attributes(), _items.Current)?.ToString();
 				}
 				if (result.Length > 0)
 					LogInfo(result);
 
-				CollectionUtil.j(ht, "CertAttrs", certificate.U());
+				CollectionUtil.j(ht, "CertAttrs", certificate.Attributes());
 			}
 			if (certComment.Length > 0) {
 				LogInfo("\n\tComment: " + certComment);
 				CollectionUtil.j(ht, "Comment", certComment);
 			}
 			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
-				CollectionUtil.j(ht, "FakeCertSubject", certificate.po());
+				CollectionUtil.j(ht, "FakeCertSubject", certificate.SubjectName());
 
 			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
 		}
@@ -995,7 +995,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// </summary>
 	internal async Task<string> SignCsrAsync(byte[] sa, int j) {
 		string result = "";
-		CertificateStoreHandler store = certificate.D();
+		CertificateStoreHandler store = certificate.Store();
 		try {
 			result = store.SignRequest(sa, j, validityOffset, validityTime, signatureAlgorithm);
 			if (!StringUtil2.IsNullOrEmpty(result))
@@ -1200,7 +1200,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.C(); i++) {
 					CertificateHandle cert = (CertificateHandle)certs.C(i);
-					WriteCertListEntry(cert.F(), cert.po(), cert.ph(), cert.vc(), cert.pG());
+					WriteCertListEntry(cert.StoreData(), cert.SubjectName(), cert.IssuerName(), cert.SerialNumber(), cert.PrivateKeyAvailable());
 				}
 			} finally {
 				provider.Close();
@@ -1243,7 +1243,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	internal void GetChainStatus(ref int errorStatus, ref int infoStatus) {
 		IntPtr chainContext = IntPtr.Zero;
-		IntPtr certContext = certificate.vi();
+		IntPtr certContext = certificate.ContextHandle();
 		if (certContext != IntPtr.Zero) {
 			try {
 				try {
@@ -1280,7 +1280,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		listOutput = new StringWriter();
 		int errorStatus = 0;
 		int infoStatus = 0;
-		CertificateHandle[] chain = certificate.pm();
+		CertificateHandle[] chain = certificate.StoreCertificates();
 		if (IsSystemStoreAvailable()) {
 			GetChainStatus(ref errorStatus, ref infoStatus);
 		}
@@ -1292,7 +1292,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				if (IsTrustApiAvailable()) {
 					byte[][] encoded = new byte[chain.Length][];
 					for (int i = 0; i < chain.Length; i++)
-						encoded[i] = chain[i].pj();
+						encoded[i] = chain[i].Encoded();
 
 					int trust = EvaluateClientTrust(encoded);
 					// Trust results 1 and 4 both count as trusted and become 0; any other result
@@ -1342,22 +1342,22 @@ internal sealed class CertificateManager: CharsetHolder {
 								try {
 									// A lookup that throws is treated the same as no match, so a
 									// bundle without this subject does not end validation.
-									trusted = store.FindCertificate(cert.po(), CharsetHolder.awa);
+									trusted = store.FindCertificate(cert.SubjectName(), CharsetHolder.awa);
 								} catch {
 								}
 
-								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(cert.pj(), trusted.Encoded())) {
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(cert.Encoded(), trusted.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
 
 								CertificateChainEntry issuer = null;
 								try {
-									issuer = store.FindCertificate(cert.ph(), CharsetHolder.awa);
+									issuer = store.FindCertificate(cert.IssuerName(), CharsetHolder.awa);
 								} catch {
 								}
 
-								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(cert.pj(), issuer.Encoded())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(cert.Encoded(), issuer.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1377,7 +1377,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				FileCertStore fileStore = new FileCertStore();
 				string[] storeNames = new string[] { "Root", "CA" };
 				for (int i = 0; i < chain.Length; i++) {
-					if (chain[i].py() != 0)
+					if (chain[i].ValidityStatus() != 0)
 						errorStatus |= 1;
 				}
 
@@ -1394,8 +1394,8 @@ internal sealed class CertificateManager: CharsetHolder {
 						fileStore.OpenStore(storeTypes[s], StringUtil2.GetBytes(storeNames[n]), string.Empty);
 						try {
 							try {
-								CertificateChainEntry trusted = fileStore.FindCertificate(root.po(), CharsetHolder.awa);
-								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(root.pj(), trusted.Encoded())) {
+								CertificateChainEntry trusted = fileStore.FindCertificate(root.SubjectName(), CharsetHolder.awa);
+								if (trusted != null && !string.IsNullOrEmpty(trusted.Subject()) && ByteBuffer3.BytesEqual(root.Encoded(), trusted.Encoded())) {
 									// Clearing only bit 32 keeps any flag 1 already set from a
 									// per-certificate check.
 									errorStatus &= ~32;
@@ -1403,8 +1403,8 @@ internal sealed class CertificateManager: CharsetHolder {
 									break;
 								}
 
-								CertificateChainEntry issuer = fileStore.FindCertificate(root.ph(), CharsetHolder.awa);
-								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(root.pj(), issuer.Encoded())) {
+								CertificateChainEntry issuer = fileStore.FindCertificate(root.IssuerName(), CharsetHolder.awa);
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(root.Encoded(), issuer.Encoded())) {
 									errorStatus &= ~32;
 									found = true;
 									break;
@@ -1426,14 +1426,14 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		for (int i = 0; i < chain.Length; i++) {
 			CertificateHandle cert = chain[i];
-			WriteCertChainEntry(cert.pv(), cert.po(), cert.ph(), cert.vc(), errorStatus, infoStatus);
+			WriteCertChainEntry(cert.EncodedBytes(), cert.SubjectName(), cert.IssuerName(), cert.SerialNumber(), errorStatus, infoStatus);
 		}
 
 		return listOutput.ToString();
 	}
 
 	private byte[] ExportToPfx(string pfxPassword) {
-		CertificateStoreHandler store = certificate.D();
+		CertificateStoreHandler store = certificate.Store();
 		if (store is WindowsCertStore || store is FileCertStore)
 			return store.Export(pfxPassword);
 

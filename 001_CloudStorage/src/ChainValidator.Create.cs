@@ -323,7 +323,7 @@ namespace CloudStorage {
 					if (!string.IsNullOrEmpty(e.Oid()) && e.Value() != null && e.Value().Length > 0) list.Add(ExtensionDer(e.Oid(), e.Value(), e.Critical()));
 				}
 			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : ep(publicKeyAlgorithm, keyLength);
-			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.q();
+			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.PrivateKey();
 			if (signingKey == null) throw new ApiException(202, "The issuer certificate has no private key.");
 			byte[] cert = Certificate(NameDer(subject), PublicKeyDer(subjectKey), serial, validityOffset, validityDays, issuer == null ? null : issuer.Entry().SubjectDer(), signingKey, list, signatureAlgorithm);
 			return Pfx(cert, subjectKey, password);
@@ -337,7 +337,7 @@ namespace CloudStorage {
 		}
 		/// <summary>Signs a certificate request (PEM or DER) with the issuer's key: the certificate as PEM text.</summary>
 		public static string g(byte[] request, int serial, int validityOffset, int validityDays, CertificateHandle issuer, string signatureAlgorithm) {
-			if (issuer == null || issuer.q() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
+			if (issuer == null || issuer.PrivateKey() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
 			string text = Encoding.ASCII.GetString(request);
 			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? Qv(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
 			Asn1Node info = new Asn1Node(der).Child(0);
@@ -349,7 +349,7 @@ namespace CloudStorage {
 					Asn1Node exts = attribute.Child(1).Child(0);
 					for (int e = 0; e < exts.ChildCount(); e++) extensions.Add(exts.Child(e).Der);
 				}
-			byte[] cert = Certificate(info.Child(1).Der, info.Child(2).Der, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.q(), extensions, signatureAlgorithm);
+			byte[] cert = Certificate(info.Child(1).Der, info.Child(2).Der, serial, validityOffset, validityDays, issuer.Entry().SubjectDer(), issuer.PrivateKey(), extensions, signatureAlgorithm);
 			return CertificatePem(cert);
 		}
 

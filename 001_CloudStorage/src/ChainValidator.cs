@@ -161,7 +161,7 @@ namespace CloudStorage
             uint retval = HostNameMatcher.iie;
             Errors[0] = "OK";
 
-            if ((Flags & 1) == 0 && Certificate.py() != 0)
+            if ((Flags & 1) == 0 && Certificate.ValidityStatus() != 0)
             {
                 Errors[0] = "A required certificate is not within its validity period.";
                 retval = HostNameMatcher.iif;
@@ -185,7 +185,7 @@ namespace CloudStorage
                 CertificateHandle certIssuer = Certificate;
                 if (Chain.Count > 1 && strChain.Length > 0)
                 {
-                    certIssuer = new CertificateHandle(9, strChain, "", Certificate.po());
+                    certIssuer = new CertificateHandle(9, strChain, "", Certificate.SubjectName());
                 }
 
                 if (retval == HostNameMatcher.iie)
@@ -263,16 +263,16 @@ namespace CloudStorage
 
             if (retval == HostNameMatcher.iie)
             {
-                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.v(Certificate.po(), ExpectedHost) && !HostNameMatcher.I(Certificate.pR(), ExpectedHost))
+                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.v(Certificate.SubjectName(), ExpectedHost) && !HostNameMatcher.I(Certificate.SubjectAltNames(), ExpectedHost))
                 {
                     retval = 275u;
                     Errors[0] = "Server name does not match server certificate";
                 }
             }
 
-            if (!StringUtil2.IsNullOrEmpty(AllowedAlgorithms) && Certificate != null && Certificate.va() != null)
+            if (!StringUtil2.IsNullOrEmpty(AllowedAlgorithms) && Certificate != null && Certificate.SignatureAlgorithm() != null)
             {
-                string sigAlg = Certificate.va().Trim();
+                string sigAlg = Certificate.SignatureAlgorithm().Trim();
                 bool supported = true;
                 if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
                 else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
@@ -309,7 +309,7 @@ namespace CloudStorage
         private static async System.Threading.Tasks.Task<bool> X(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
         {
 
-            ObjectList2 cdps = Certificate.pl();
+            ObjectList2 cdps = Certificate.CrlDistributionPoints();
 
             if (cdps.Count == 0)
             {
@@ -343,11 +343,11 @@ namespace CloudStorage
                 CertificateHandle certIssuer = null;
                 if (Endpoints.Count > 1)
                 {
-                    CertificateHandle[] arrCerts = Issuer.pm();
+                    CertificateHandle[] arrCerts = Issuer.StoreCertificates();
                     for (int j = StartIndex; j < arrCerts.Length; j++)
                     {
                         CertificateHandle currCert = arrCerts[j];
-                        string currHash = eG(currCert.po());
+                        string currHash = eG(currCert.SubjectName());
                         if (crl.e.Equals(currHash))
                         {
                             certIssuer = currCert;
@@ -367,7 +367,7 @@ namespace CloudStorage
                         for (int j = 0; j < hostArr.Length; j++)
                         {
                             CertificateHandle currCert = new CertificateHandle(7, hostArr[j], "", "*");
-                            string currHash = eG(currCert.po());
+                            string currHash = eG(currCert.SubjectName());
                             if (crl.e.Equals(currHash))
                             {
                                 certIssuer = currCert;
@@ -393,7 +393,7 @@ namespace CloudStorage
                 if (crl.fnj.Count > 0)
                 {
                     // check CRL from each
-                    byte[] certSn = StringUtil2.Vx(Certificate.vc());
+                    byte[] certSn = StringUtil2.Vx(Certificate.SerialNumber());
                     for (int j = 0; j < crl.fnj.Count; j++)
                     {
                         if (ChainValidator.eC((byte[])crl.fnj[j], certSn))
@@ -410,7 +410,7 @@ namespace CloudStorage
 
         private static async System.Threading.Tasks.Task<bool> C(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
         {
-            ObjectList2 aiaLocations = Certificate.pD();
+            ObjectList2 aiaLocations = Certificate.AuthorityInfoAccess();
             if (aiaLocations.Count == 0)
             {
                 if (ThrowOnError)
@@ -447,16 +447,16 @@ namespace CloudStorage
             }
 
             // Find Issuer
-            string certIssuerName = ChainValidator.eG(Certificate.ph());
+            string certIssuerName = ChainValidator.eG(Certificate.IssuerName());
 
             CertificateHandle certIssuer = null;
             if (Chain.Count > 1)
             {
-                CertificateHandle[] arrCerts = Issuer.pm();
+                CertificateHandle[] arrCerts = Issuer.StoreCertificates();
                 for (int i = 0; i < arrCerts.Length; i++)
                 {
                     CertificateHandle currCert = arrCerts[i];
-                    string currName = ChainValidator.eG(currCert.po());
+                    string currName = ChainValidator.eG(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -474,7 +474,7 @@ namespace CloudStorage
                 for (int i = 0; i < arrHost.Length; i++)
                 {
                     CertificateHandle currCert = new CertificateHandle(7, arrHost[i], "", "*");
-                    string currName = ChainValidator.eG(currCert.po());
+                    string currName = ChainValidator.eG(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -503,12 +503,12 @@ namespace CloudStorage
             // all the revocation check requires CAs certificate for certificate signature verification. 
             if (certIssuer == null)
             {
-                throw new ApiException(280, "Failed to find the Issuer of the certificate: " + Certificate.po());
+                throw new ApiException(280, "Failed to find the Issuer of the certificate: " + Certificate.SubjectName());
             }
 
             OcspRequest ocspReq = new OcspRequest();
-            ocspReq.U(certIssuer.pj());
-            ocspReq.Y(Certificate.pj());
+            ocspReq.U(certIssuer.Encoded());
+            ocspReq.Y(Certificate.Encoded());
             byte[] reqBuf = ocspReq.H();
 
             ObjectList2 headers = new ObjectList2();

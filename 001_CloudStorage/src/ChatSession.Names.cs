@@ -98,7 +98,7 @@ namespace CloudStorage {
 			byte[] encoded = certificate.GetRawCertData();
 			sslServerCertEncoded = encoded;
 			CertificateHandle accept = GetSSLAcceptServerCert();
-			bool[] accepted = { errors == System.Net.Security.SslPolicyErrors.None || (accept != null && Convert.ToBase64String(accept.pj()) == Convert.ToBase64String(encoded)) };
+			bool[] accepted = { errors == System.Net.Security.SslPolicyErrors.None || (accept != null && Convert.ToBase64String(accept.Encoded()) == Convert.ToBase64String(encoded)) };
 			FireSSLServerAuthentication(encoded, certificate.Subject, certificate.Issuer, errors == System.Net.Security.SslPolicyErrors.None ? "OK" : errors.ToString(), accepted);
 			return accepted[0];
 		}

@@ -137,7 +137,7 @@ namespace CloudStorage {
 		/// <summary>The server's choice among the offered suites (client order): supported, configured, within the version,
 		/// matching the certificate's key (RSA or EC), an elliptic-curve one only with a common group.</summary>
 		public static CipherSuiteNames k(int[] offered, CertificateHandle certificate, ObjectList2 groups, string config, bool authenticateClients, bool allowWeak, bool tls13, int version) {
-			int keyType = certificate == null ? 0 : certificate.vm();
+			int keyType = certificate == null ? 0 : certificate.KeyType();
 			foreach (int code in offered) {
 				Entry e = Find(code);
 				if (e == null || !Configured(config, e)) continue;

@@ -188,10 +188,10 @@ namespace CloudStorage {
 			// The current certificate is passed in single-element arrays so that v can replace any
 			// of its fields. A replacement is applied only when all of hash, subject and key are
 			// non-null and at least one field differs.
-			string CertificateHash = StringUtil2.Vb(bur.F());
+			string CertificateHash = StringUtil2.Vb(bur.StoreData());
 			int[] CertificateTypes = new int[]
 			{
-				bur.e()
+				bur.StoreType()
 			};
 			string[] CertificateNames = new string[]
 			{
@@ -199,14 +199,14 @@ namespace CloudStorage {
 			};
 			string[] CertificateSubjects = new string[]
 			{
-				bur.T()
+				bur.StorePassword()
 			};
 			string[] CertificateKeys = new string[]
 			{
-				bur.po()
+				bur.SubjectName()
 			};
 			v(SupportedCipherNames, SignatureNames, CertificateTypes, CertificateNames, CertificateSubjects, CertificateKeys);
-			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.e() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.T()) || !CertificateKeys[0].Equals(bur.po()))) {
+			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.StoreType() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.StorePassword()) || !CertificateKeys[0].Equals(bur.SubjectName()))) {
 				bur = new CertificateHandle(CertificateTypes[0], CertificateNames[0], CertificateSubjects[0], CertificateKeys[0]);
 				bun.iip = bur;
 				ReportSslStatus("The certificate is changed in the event SSLConnectionRequest.");

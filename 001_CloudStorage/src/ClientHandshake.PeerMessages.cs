@@ -114,7 +114,7 @@ namespace CloudStorage
             cQ("signature", signature);
             byte[] handshakeData = pt();
             cQ("data for h2 : hsMessages", handshakeData);
-            bool isRsa = bun.iin.vm() == 1;
+            bool isRsa = bun.iin.KeyType() == 1;
             // Fallback when no scheme was sent: RSA uses MD5SHA1 and others SHA1, unless iio
             // selects SHA256 (1) or SHA384 (2) for RSA.
             if (sigAlgName.Length == 0)

@@ -785,7 +785,7 @@ namespace CloudStorage {
 							ChainMessage = new ByteReader();
 							Chain = null;
 							try {
-								Chain = Owner.bur.l(Owner.bvl);
+								Chain = Owner.bur.Chain(Owner.bvl);
 							} catch (ApiException error) {
 								ChainError = error;
 								Owner.RaiseAlert(0x117, "Could not get certificate chain for our certificate");
@@ -804,7 +804,7 @@ namespace CloudStorage {
 									break;
 								}
 
-								CertBytes = Chain[Index].pj();
+								CertBytes = Chain[Index].Encoded();
 								// Null or empty encodings are skipped and add nothing to the
 								// length.
 								if (CertBytes != null && CertBytes.Length != 0) {

@@ -421,7 +421,7 @@ namespace CloudStorage
 					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
 				}
 				
-				callbacks.FireSSLServerAuthentication(cert, leaf.po(), leaf.ph(), validationDesc, accept);
+				callbacks.FireSSLServerAuthentication(cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
 			// With no host callbacks, only a status equal to iie is accepted.
@@ -445,7 +445,7 @@ namespace CloudStorage
 				if (validationStatus != HostNameMatcher.iie) {
 					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
 				}
-				clientEvents.s("", cert, leaf.po(), leaf.ph(), validationDesc, accept);
+				clientEvents.s("", cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
 			return validationStatus == HostNameMatcher.iie;
@@ -770,7 +770,7 @@ namespace CloudStorage
 			ObjectList2 result = new ObjectList2();
 			int keyType = 0;
 			if (certificate != null) {
-				keyType = certificate.vm();
+				keyType = certificate.KeyType();
 			}
 			// Key type 1 keeps any of a fixed set of codes. Key types 3 and 4 keep only the code
 			// that matches the key's curve. A null certificate or any other key type yields an

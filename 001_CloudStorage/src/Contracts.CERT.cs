@@ -50,25 +50,25 @@ namespace CloudStorage {
 		internal List<CertEntry> Entries() { return certStore == null ? new List<CertEntry> { entry } : new List<CertEntry>(certStore.Entries()); }
 
 		/// <summary>The store type.</summary>
-		public int e() { return storeType; }
+		public int StoreType() { return storeType; }
 		/// <summary>A Windows certificate context of the certificate (for SChannel; Windows only).</summary>
 		public IntPtr GetHandle() {
-			byte[] der = pj();
+			byte[] der = Encoded();
 			IntPtr context = nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, der, der.Length);
 			if (context == IntPtr.Zero) throw new ApiException(271, "Cannot create a certificate context: " + nsoftware.Sys.Internal.Public.NSSystem.FormatLastError());
 			return context;
 		}
 		/// <summary>The store content (or file name).</summary>
-		public byte[] F() { return store; }
+		public byte[] StoreData() { return store; }
 		/// <summary>The store password.</summary>
-		public string T() { return password; }
+		public string StorePassword() { return password; }
 		/// <summary>The subject ("CN=host, O=org").</summary>
-		public string po() { return entry == null ? subject : entry.SubjectName(); }
-		public string GetSubject() { return po(); }
+		public string SubjectName() { return entry == null ? subject : entry.SubjectName(); }
+		public string GetSubject() { return SubjectName(); }
 		/// <summary>The issuer.</summary>
-		public string ph() { return entry == null ? "" : entry.IssuerName(); }
+		public string IssuerName() { return entry == null ? "" : entry.IssuerName(); }
 		/// <summary>The subject alternative names ("a, b").</summary>
-		public string pR() { return GetSubjectAltNames(); }
+		public string SubjectAltNames() { return GetSubjectAltNames(); }
 		public string GetSubjectAltNames() {
 			byte[] value = Extension("2.5.29.17");
 			if (value.Length == 0) return "";
@@ -79,41 +79,41 @@ namespace CloudStorage {
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>The DER encoding.</summary>
-		public byte[] pj() { return entry == null ? Constants.j : entry.Encoded(); }
-		public byte[] pv() { return pj(); }
+		public byte[] Encoded() { return entry == null ? Constants.j : entry.Encoded(); }
+		public byte[] EncodedBytes() { return Encoded(); }
 		/// <summary>0 within the validity period, -1 before it, 1 after it.</summary>
-		public int py() {
+		public int ValidityStatus() {
 			DateTime now = DateTime.UtcNow;
 			return now < entry.NotBefore() ? -1 : now > entry.NotAfter() ? 1 : 0;
 		}
 		public string NotBefore() { return entry.NotBeforeText(); }
 		public string NotAfter() { return entry.NotAfterText(); }
 		/// <summary>The signature algorithm's name (RSA_SHA256RSA, ECDSA_SHA256...).</summary>
-		public string va() { return entry == null ? null : entry.SignatureAlgorithm(); }
+		public string SignatureAlgorithm() { return entry == null ? null : entry.SignatureAlgorithm(); }
 		/// <summary>The serial number (hex).</summary>
-		public string vc() { return entry == null ? "" : entry.SerialHex(); }
+		public string SerialNumber() { return entry == null ? "" : entry.SerialHex(); }
 		/// <summary>The SHA-1 thumbprint (hex).</summary>
-		public string vN() { return entry == null ? "" : entry.Thumbprint(); }
+		public string Thumbprint() { return entry == null ? "" : entry.Thumbprint(); }
 		/// <summary>True when the certificate has a private key.</summary>
-		public bool vh() { return entry != null && entry.PrivateKey != null; }
-		public bool pG() { return vh(); }
+		public bool HasPrivateKey() { return entry != null && entry.PrivateKey != null; }
+		public bool PrivateKeyAvailable() { return HasPrivateKey(); }
 		/// <summary>The key type: 1 RSA, 2 DSA, 3 EC, 4 EdDSA.</summary>
-		public int vm() {
+		public int KeyType() {
 			string name = entry == null ? "" : entry.KeyAlgorithm();
 			return name == "RSA_RSA" ? 1 : name == "X957_DSA" ? 2 : name == "IdEcPublicKey" ? 3 : name == "EdDSA" ? 4 : 0;
 		}
 		/// <summary>The thumbprint (SHA-1, hex) of the key.</summary>
-		public string vB() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
+		public string KeyThumbprint() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
 		/// <summary>The key algorithm's name.</summary>
-		public string vG() { return entry == null ? "" : entry.KeyAlgorithm(); }
+		public string KeyAlgorithm() { return entry == null ? "" : entry.KeyAlgorithm(); }
 		/// <summary>The certificate and the others of its store as PKCS#7 (P7B) data.</summary>
-		public byte[] pc() {
+		public byte[] Pkcs7() {
 			var certs = new List<byte[]>();
-			foreach (CertificateHandle c in pm()) certs.Add(c.pj());
+			foreach (CertificateHandle c in StoreCertificates()) certs.Add(c.Encoded());
 			return ChainValidator.Pkcs7(certs);
 		}
 		/// <summary>The chain to send with the certificate: the certificate, then each issuer found in its store or in the extra PEM certificates.</summary>
-		public CertificateHandle[] l(string extraCertificates) {
+		public CertificateHandle[] Chain(string extraCertificates) {
 			var pool = Entries();
 			foreach (string pem in CertHelper.SplitPem(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.Qv(pem, "CERTIFICATE")));
 			var chain = new List<CertificateHandle> { this };
@@ -128,7 +128,7 @@ namespace CloudStorage {
 			return chain.ToArray();
 		}
 		/// <summary>Every certificate of the store (the chain of a PEM or PFX store).</summary>
-		public CertificateHandle[] pm() {
+		public CertificateHandle[] StoreCertificates() {
 			if (certStore == null) return new[] { this };
 			var list = new List<CertificateHandle>();
 			Pkcs12ContainerOf(certStore, list);
@@ -136,7 +136,7 @@ namespace CloudStorage {
 		}
 		private static void Pkcs12ContainerOf(ICertStore s, List<CertificateHandle> list) { foreach (CertEntry e in s.Entries()) if (!e.IsKeyOnly()) list.Add(new CertificateHandle(e)); }
 		/// <summary>The CRL distribution points (URLs).</summary>
-		public ObjectList2 pl() {
+		public ObjectList2 CrlDistributionPoints() {
 			var urls = new ObjectList2();
 			byte[] value = Extension("2.5.29.31");
 			if (value.Length == 0) return urls;
@@ -150,7 +150,7 @@ namespace CloudStorage {
 			return urls;
 		}
 		/// <summary>The authority information access: method OID, AccessDescription, ...</summary>
-		public ObjectList2 pD() {
+		public ObjectList2 AuthorityInfoAccess() {
 			var list = new ObjectList2();
 			byte[] value = Extension("1.3.6.1.5.5.7.1.1");
 			if (value.Length == 0) return list;
@@ -165,7 +165,7 @@ namespace CloudStorage {
 		}
 		/// <summary>The certificate's attributes, kept with the handle, under names with a 6-character prefix: the JWK members
 		/// ("JWK_2_alg": 2 a string, 1 a list, 6 JSON as is) and the PKCS#11 store ("PKCS11_DLL_PATH", "PKCS11_SLOT_ID").</summary>
-		public Hashtable U() {
+		public Hashtable Attributes() {
 			if (attributes == null) attributes = new Hashtable();
 			return attributes;
 		}
@@ -178,41 +178,41 @@ namespace CloudStorage {
 				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.C() && entry == null; i++) {
 					CertificateHandle c = (CertificateHandle)certs.C(i);
-					if (subject == "*" || subject.Length == 0 || string.Equals(c.po(), subject, StringComparison.OrdinalIgnoreCase)) entry = c.entry;
+					if (subject == "*" || subject.Length == 0 || string.Equals(c.SubjectName(), subject, StringComparison.OrdinalIgnoreCase)) entry = c.entry;
 				}
 				if (entry == null) throw new ApiException(271, "Certificate not found: " + subject);
-				U()["PKCS11_DLL_PATH"] = path;
-				U()["PKCS11_SLOT_ID"] = (int)provider.SlotId();
+				Attributes()["PKCS11_DLL_PATH"] = path;
+				Attributes()["PKCS11_SLOT_ID"] = (int)provider.SlotId();
 			} finally { provider.Close(); }
 		}
 
 		// ---- CertificateManager's names ----
 		/// <summary>The friendly name.</summary>
-		public string pU() { return entry == null ? "" : entry.FriendlyName(); }
+		public string FriendlyName() { return entry == null ? "" : entry.FriendlyName(); }
 		/// <summary>The private key, or null.</summary>
-		public PrivateKeyInfo q() { return entry == null ? null : entry.PrivateKey; }
+		public PrivateKeyInfo PrivateKey() { return entry == null ? null : entry.PrivateKey; }
 		/// <summary>The certificate (with its key) as a container, to export.</summary>
-		public CertificateContainer Z() {
+		public CertificateContainer Container() {
 			if (entry == null) throw new ApiException(272, "No certificate loaded.");
 			return new CertificateContainer(entry, storeType);
 		}
 		/// <summary>The store the certificate was loaded from.</summary>
-		public CertificateStoreHandler D() {
+		public CertificateStoreHandler Store() {
 			CertificateStoreHandler s = certStore as CertificateStoreHandler;
 			if (s != null) return s;
 			s = new NativeCertStore();
-			s.OpenStore(9, pj(), "");
+			s.OpenStore(9, Encoded(), "");
 			return s;
 		}
 		/// <summary>Closes the certificate's store.</summary>
-		public void l() { if (certStore != null) certStore.Close(); }
+		public void CloseStore() { if (certStore != null) certStore.Close(); }
 		/// <summary>A Windows certificate context (Windows only).</summary>
-		public IntPtr vi() { return GetHandle(); }
+		public IntPtr ContextHandle() { return GetHandle(); }
 		/// <summary>Whether the extensions may be edited (o) and switching it (C).</summary>
-		public bool o() { return writable; }
-		public void C(bool value) { writable = value; }
+		public bool IsWritable() { return writable; }
+		public void SetWritable(bool value) { writable = value; }
 		/// <summary>The certificate's extensions as CustomExtension entries (edits apply to them).</summary>
-		public ObjectList2 pq() {
+		public ObjectList2 Extensions() {
 			if (extensions == null) {
 				extensions = new ObjectList2();
 				if (entry != null) foreach (CertExtension e in entry.Extensions()) extensions.Add(new CustomExtension(e.GetName(), e.GetValue(), e.IsCritical()));
@@ -220,13 +220,13 @@ namespace CloudStorage {
 			return extensions;
 		}
 		/// <summary>The value of an extension, or null.</summary>
-		public byte[] S(string oid) {
-			foreach (CustomExtension e in pq()) if (e.Oid() == oid) return e.Value();
+		public byte[] ExtensionValue(string oid) {
+			foreach (CustomExtension e in Extensions()) if (e.Oid() == oid) return e.Value();
 			return null;
 		}
 		private void SetExtension(string oid, byte[] value) {
 			if (!writable) throw new ApiException(202, "The certificate cannot be modified.");
-			ObjectList2 list = pq();
+			ObjectList2 list = Extensions();
 			for (int i = 0; i < list.C(); i++)
 				if (((CustomExtension)list.C(i)).Oid() == oid) {
 					if (value == null) list.a(i); else ((CustomExtension)list.C(i)).ChangeValue(value);
@@ -235,13 +235,13 @@ namespace CloudStorage {
 			if (value != null) list.Add(new CustomExtension(oid, value, oid == "2.5.29.15"));
 		}
 		/// <summary>Sets the key usage flags (0 removes the extension).</summary>
-		public void g(int flags) { SetExtension("2.5.29.15", flags == 0 ? null : ChainValidator.KeyUsageValue(flags)); }
+		public void SetKeyUsage(int flags) { SetExtension("2.5.29.15", flags == 0 ? null : ChainValidator.KeyUsageValue(flags)); }
 		/// <summary>Sets the key usage by names ("digitalSignature, keyEncipherment").</summary>
-		public void T(string usage) { g(ChainValidator.UsageFlags(usage)); }
+		public void SetKeyUsageNames(string usage) { SetKeyUsage(ChainValidator.UsageFlags(usage)); }
 		/// <summary>Sets the subject alternative names ("" removes them).</summary>
-		public void Y(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).Value()); }
+		public void SetSubjectAltNames(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).Value()); }
 		/// <summary>Sets the extended key usage OIDs ("" removes it).</summary>
-		public void o(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
+		public void SetExtendedKeyUsage(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
 
 		private byte[] Extension(string oid) {
 			if (entry != null) foreach (CertExtension e in entry.Extensions()) if (e.GetName() == oid) return e.GetValue();

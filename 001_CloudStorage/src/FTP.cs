@@ -110,7 +110,7 @@ namespace CloudStorage {
               }else {
                 if(Owner.bun.uE()) {
                   ToVerify=Owner.bun.r(HandshakeMessages,true);
-                }else {ToVerify=Owner.bun.iip.vm()==1?Owner.bun.q(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
+                }else {ToVerify=Owner.bun.iip.KeyType()==1?Owner.bun.q(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
               }
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
               this.Signature=Owner.bun.o(ToVerify);
@@ -119,7 +119,7 @@ namespace CloudStorage {
               // the default; sha256 and sha384 are chosen by iio values 1 and 2, but only with
               // RSA. DSA always uses sha1.
               if(Owner.bun.ut()) {
-                UseRsa=Owner.bun.iip.vm()==1;
+                UseRsa=Owner.bun.iip.KeyType()==1;
                 HashName="sha1";
                 if(UseRsa&&Owner.bun.iio==1)HashName="sha256";
                 if(UseRsa&&Owner.bun.iio==2)HashName="sha384";

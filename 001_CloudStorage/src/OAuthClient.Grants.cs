@@ -204,7 +204,7 @@ namespace CloudStorage {
 			OAuthClient.M("alg", this.heq, CurrentSegment);
 			if (this.JwtServiceProvider == 1) {
 				CertificateHandle Certificate = new CertificateHandle(this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject);
-				OAuthClient.M("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.vN())), CurrentSegment);
+				OAuthClient.M("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.Thumbprint())), CurrentSegment);
 				Certificate = null;
 			}
 			OAuthClient.fY(CurrentSegment);

@@ -223,7 +223,7 @@ namespace CloudStorage {
 			byte[] encoded = cert.GetRawCertData();
 			sslServerCertEncoded = encoded;
 			CertificateHandle accept = GetSSLAcceptServerCert();
-			bool[] accepted = { errors == SslPolicyErrors.None || (accept != null && Convert.ToBase64String(encoded) == Convert.ToBase64String(accept.pj())) };
+			bool[] accepted = { errors == SslPolicyErrors.None || (accept != null && Convert.ToBase64String(encoded) == Convert.ToBase64String(accept.Encoded())) };
 			tlsEvents?.FireSSLServerAuthentication(encoded, cert.Subject, cert.Issuer, errors == SslPolicyErrors.None ? "OK" : errors.ToString(), accepted);
 			return accepted[0];
 		}

@@ -46,11 +46,11 @@ namespace CloudStorage.Tests {
 
         // DER bytes through the async family's CertificateHandle: the same certificate and thumbprint.
         var der = new CertificateHandle(File.ReadAllBytes(Path.Combine(dir, "cert.der")));
-        Assert.Equal(pem.GetSubjectName(), der.po());
-        Assert.Equal(pem.GetIssuerName(), der.ph());
+        Assert.Equal(pem.GetSubjectName(), der.SubjectName());
+        Assert.Equal(pem.GetIssuerName(), der.IssuerName());
         Assert.Equal(pem.GetNotAfter(), der.NotAfter());
-        Assert.Equal(sha1, der.vN());
-        Assert.Equal(pem.GetSerialHex(), der.vc());
+        Assert.Equal(sha1, der.Thumbprint());
+        Assert.Equal(pem.GetSerialHex(), der.SerialNumber());
 
         // The chain check with the expected host: a listed name (and a wildcard one) passes, another does not.
         string trusted = File.ReadAllText(pemFile);
