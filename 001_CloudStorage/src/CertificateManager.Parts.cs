@@ -133,7 +133,7 @@ namespace CloudStorage {
 		internal CertEntry Selected() { return container.Selected(); }
 		/// <summary>A description of the content (for the log).</summary>
 		public string Describe() {
-			var sb = new StringBuilder("Certificate data: " + ChainValidator.QC(type) + ", " + container.Entries().Count + " certificate(s)");
+			var sb = new StringBuilder("Certificate data: " + ChainValidator.StoreTypeName(type) + ", " + container.Entries().Count + " certificate(s)");
 			foreach (CertEntry e in container.Entries()) if (!e.IsKeyOnly()) sb.Append("\r\n\t").Append(e.SubjectName()).Append(e.PrivateKey != null ? " (with private key)" : "");
 			return sb.ToString();
 		}
@@ -191,7 +191,7 @@ namespace CloudStorage {
 		/// <summary>Imports a signed certificate (PEM or DER) into the store, with the key the store holds for it.</summary>
 		public virtual void ImportSigned(byte[] certificate, string keyPassword, string csp, int keyType) {
 			string text = Encoding.ASCII.GetString(certificate);
-			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate;
+			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.PemDecode(text, "CERTIFICATE") : certificate;
 			Import(der, keyPassword, "*");
 		}
 		/// <summary>Adds certificate data (DER, PEM or PFX) to the store: to its file for file types, else not supported.</summary>
@@ -207,13 +207,13 @@ namespace CloudStorage {
 				var pem = new StringBuilder();
 				foreach (CertEntry e in Entries()) {
 					if (!e.IsKeyOnly()) pem.Append(ChainValidator.CertificatePem(e.Encoded()));
-					if (e.PrivateKey != null) pem.Append(ChainValidator.eS(e.PrivateKey, ""));
+					if (e.PrivateKey != null) pem.Append(ChainValidator.PrivateKeyPem(e.PrivateKey, ""));
 				}
 				File.WriteAllText(file, pem.ToString());
 			} else if (storeType == 2 && file.Length > 0) {
 				File.WriteAllBytes(file, ToPfx(password));
 			} else if (storeType != 3 && storeType != 7) {
-				throw new ApiException(282, "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.");
+				throw new ApiException(282, "Cannot import certificates into a " + ChainValidator.StoreTypeName(storeType) + " store.");
 			}
 		}
 	}
@@ -304,7 +304,7 @@ namespace CloudStorage {
 		}
 		public override void ImportSigned(byte[] certificate, string keyPassword, string csp, int keyType) {
 			string text = Encoding.ASCII.GetString(certificate);
-			ImportEncoded(text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.Qv(text, "CERTIFICATE") : certificate, 3);
+			ImportEncoded(text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? ChainValidator.PemDecode(text, "CERTIFICATE") : certificate, 3);
 		}
 		public override void Import(byte[] certData, string dataPassword, string subject) { ImportPfx(certData, subject, dataPassword, 3); }
 	}

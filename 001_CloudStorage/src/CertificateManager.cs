@@ -217,9 +217,9 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return replaceKey.ToString();
 			replaceKey = coll.GetBool();
 		} else if (coll.Matches("KeyFormat")) {
-			if (coll.IsQuery()) return ChainValidator.fkx.ToString();
+			if (coll.IsQuery()) return ChainValidator.PrivateKeyFormat.ToString();
 			// KeyFormat is stored in a static field, so setting it affects every instance.
-			ChainValidator.fkx = coll.GetInt();
+			ChainValidator.PrivateKeyFormat = coll.GetInt();
 		} else if (coll.Matches("RequestSubjectAltNames")) {
 			if (coll.IsQuery()) return requestSubjectAltNames;
 			requestSubjectAltNames = coll.GetValue();
@@ -235,7 +235,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				// the value lives in the pending custom extension list under the key-usage OID
 				// 2.5.29.15.
 				var usage_bytes = certificate != null ? certificate.ExtensionValue("2.5.29.15") : GetExtension("2.5.29.15");
-				return ChainValidator.QQ(usage_bytes).ToString();
+				return ChainValidator.KeyUsageFlagsOf(usage_bytes).ToString();
 			}
 
 			if (certificate != null) {
@@ -265,7 +265,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("CertUsage")) {
 			if (coll.IsQuery()) {
 				var usage_bytes = this.certificate != null ? this.certificate.ExtensionValue("2.5.29.15") : this.GetExtension("2.5.29.15");
-				return ChainValidator.QM(ChainValidator.QQ(usage_bytes));
+				return ChainValidator.KeyUsageNamesOf(ChainValidator.KeyUsageFlagsOf(usage_bytes));
 			}
 
 			if (this.certificate != null) {
@@ -293,7 +293,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("SubjectAltNames") || coll.Matches("CertSubjectAltNames")) {
 			if (coll.IsQuery()) {
 				byte[] v = certificate != null ? certificate.ExtensionValue("2.5.29.17") : GetExtension("2.5.29.17");
-				return (v == null) ? "" : ChainValidator.et(v);
+				return (v == null) ? "" : ChainValidator.SubjectAltNameText(v);
 			}
 			else {
 				if (certificate != null) {
@@ -307,14 +307,14 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					// An empty value removes the pending SAN extension; SetExtension treats null
 					// as deletion.
-					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.eb(coll.GetValue()).Value();
+					byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.SubjectAltNameExtension(coll.GetValue()).Value();
 					SetExtension("2.5.29.17", smime);
 				}
 			}
 		} else if (coll.Matches("CertExtendedKeyUsage")) {
 			if (coll.IsQuery()) {
 				byte[] data = certificate != null ? certificate.ExtensionValue("2.5.29.37") : GetExtension("2.5.29.37");
-				return ChainValidator.Qv(data);
+				return ChainValidator.ExtendedKeyUsageText(data);
 			}
 
 			if (certificate != null) {
@@ -326,7 +326,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					certificate.SetWritable(state);
 				}
 			} else {
-				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.Qe(coll.GetValue());
+				byte[] smime = StringUtil2.IsNullOrEmpty(coll.GetValue()) ? null : ChainValidator.EncodeExtendedKeyUsage(coll.GetValue());
 				SetExtension("2.5.29.37", smime);
 			}
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
@@ -374,14 +374,14 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("CSRKey")) {
 			if (coll.IsQuery()) {
 				var key = keys.KeyNamed("CSRKey");
-				return (key == null) ? "" : ChainValidator.Qh(key);
+				return (key == null) ? "" : ChainValidator.KeyText(key);
 			}
 
 			var pk = new PrivateKeyInfo();
 			try {
 				// Parse errors are rethrown as code 202 with the reason attached. A key that
 				// parses but holds only the public part is rejected afterward.
-				ChainValidator.et(pk, coll.GetValue());
+				ChainValidator.ReadPemKey(pk, coll.GetValue());
 			} catch (Exception ex) {
 				throw new ApiException(202, "Invalid key: " + ApiException.ErrorMessage(ex));
 			}
@@ -396,7 +396,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			keys.AddKey(pk);
 		} else if (coll.Matches("CreatedKey") && coll.IsQuery()) {
 			if (!keys.HasKeys()) return "";
-			return ChainValidator.eS(keys.LastKey(), "") + "\r\n" + ChainValidator.Qy(keys.LastKey());
+			return ChainValidator.PrivateKeyPem(keys.LastKey(), "") + "\r\n" + ChainValidator.PublicKeyPem(keys.LastKey());
 		} else if (coll.Matches("LogLevel")) {
 			if (coll.IsQuery()) return logLevel.ToString();
 			this.logLevel = coll.GetInt();
@@ -504,7 +504,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (StringUtil2.EqualsIgnoreCase("P7B", ext))
 				exportedContent = certificate.Pkcs7();
 			else
-				exportedContent = ChainValidator.E(certificate.Container(), ext, false, "", ht);
+				exportedContent = ChainValidator.Export(certificate.Container(), ext, false, "", ht);
 
 		}
 		catch (ApiException ex) {
@@ -571,7 +571,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Creating PFX certificate and setting it to the Certificate property.");
 				// Custom extensions, when any are defined, take priority over the extensions read
 				// from the currently loaded certificate.
-				byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+				byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 				if (storeType == 1 || storeType == 0) {
 					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -619,7 +619,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tSignature Algorithm: " + signatureAlgorithm);
 		if (storeType == 0 || storeType == 1) {
 			LogInfo("Issuing certificate and setting it to the Certificate property.");
-			byte[] certData = ChainValidator.J(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+			byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 
 			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -670,7 +670,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (expected == 0 || expected == 1)
 			return;
 
-		ApiException error = new ApiException(271, "Cannot open certificate store: invalid CertStoreType(expected: " + ChainValidator.QC(expected) + ", actual: " + ChainValidator.QC(actual) + ")");
+		ApiException error = new ApiException(271, "Cannot open certificate store: invalid CertStoreType(expected: " + ChainValidator.StoreTypeName(expected) + ", actual: " + ChainValidator.StoreTypeName(actual) + ")");
 		switch (expected) {
 		case 2:
 		case 3:
@@ -706,7 +706,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// </summary>
 	private void ImportCertificate(CertificateContainer container, string certPassword, string subject) {
 		if (storeType != 1 && storeType != 0) {
-			string msg = "Cannot import certificates into a " + ChainValidator.QC(storeType) + " store.";
+			string msg = "Cannot import certificates into a " + ChainValidator.StoreTypeName(storeType) + " store.";
 			throw new ApiException(282, msg);
 		}
 
@@ -725,7 +725,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				else if (container.IsCertificateOnly())
 					store.ImportEncoded(container.Encoded(), importCertAction);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.StoreTypeName(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
 				store.CloseStore();
 			}
@@ -739,7 +739,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				else if (container.IsPemWithKey() || container.IsCertificateOnly())
 					store.Import(container.Encoded(), certPassword, subject);
 				else
-					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.QC(container.StoreType()) + ") to the Windows certificate store.");
+					throw new ApiException(271, "Cannot import certificate of type (" + ChainValidator.StoreTypeName(container.StoreType()) + ") to the Windows certificate store.");
 			} finally {
 				store.CloseStore();
 			}
@@ -760,7 +760,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tExport Private Key: " + exportKey.ToString() +
 					"\n\tPFXFile: " + sa +
 					"\n\tPassword: " + (string.IsNullOrEmpty(sb) ? "" : "********") +
-					"\n\tCurrent Certificate Type: " + ChainValidator.QC(exportCertificate.StoreType()));
+					"\n\tCurrent Certificate Type: " + ChainValidator.StoreTypeName(exportCertificate.StoreType()));
 		// PFX/PKCS12 with a private key goes through the owning store's own export; every other
 		// combination is encoded here.
 		if (exportCertificate.IsPfx() && exportKey && (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat)))
@@ -808,7 +808,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
 				CollectionUtil.j(ht, "FakeCertSubject", certificate.SubjectName());
 
-			exportedContent = ChainValidator.E(exportCertificate, _exportFormat, exportKey, sb, ht);
+			exportedContent = ChainValidator.Export(exportCertificate, _exportFormat, exportKey, sb, ht);
 		}
 		LogInfo("Successfully exported certificate.");
 		LogStoreContent(exportedContent, "Exported certificate content");
@@ -846,14 +846,14 @@ internal sealed class CertificateManager: CharsetHolder {
 			string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
 			// Any CSP name containing "DSS" forces DSA, whatever the public-key algorithm is set
 			// to.
-			PrivateKeyInfo pk = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
+			PrivateKeyInfo pk = ChainValidator.NewKey(csp.Contains("DSS") ? "DSA" : type, keyLength);
 			if (!pk.IsRsa()) {
-				string blob = ChainValidator.eS(pk, "");
+				string blob = ChainValidator.PrivateKeyPem(pk, "");
 
 				// Flag 128 allows an existing key to be overwritten when ReplaceKey is set; flag
 				// 32 selects the machine key store for store type 1.
 				uint dwflags = (uint)((replaceKey ? 128 : 0) | (storeType == 1 ? 32 : 0));
-				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.Qv(blob, "PRIVATE KEY"), dwflags, keyType);
+				nsoftware.Sys.Internal.Public.CertLib.CngImportKey(sa, ChainValidator.PemDecode(blob, "PRIVATE KEY"), dwflags, keyType);
 			}
 
 			pk.SetName(sa);
@@ -916,7 +916,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 
 			if (!StringUtil2.IsNullOrEmpty(requestSubjectAltNames)) {
-				CertificateExtension altNames = ChainValidator.eb(requestSubjectAltNames);
+				CertificateExtension altNames = ChainValidator.SubjectAltNameExtension(requestSubjectAltNames);
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.17");
@@ -946,7 +946,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.eC();
 				entry.cU("2.5.29.37");
-				entry.cj(ChainValidator.Qe(requestExtendedKeyUsage));
+				entry.cj(ChainValidator.EncodeExtendedKeyUsage(requestExtendedKeyUsage));
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
 					extensions.eC();
@@ -973,15 +973,15 @@ internal sealed class CertificateManager: CharsetHolder {
 				if (nsoftware.Sys.Internal.Public.CertLib.CngKeyExists(keyName)) {
 					key = new PrivateKeyInfo();
 					byte[] keyBlob = nsoftware.Sys.Internal.Public.CertLib.CngExportKey(keyName);
-					ChainValidator.H(key, keyBlob, false, false, "");
+					ChainValidator.ReadKey(key, keyBlob, false, false, "");
 				}
 				else {
 					string type = StringUtil2.IsNullOrEmpty(publicKeyAlgorithm) ? "RSA" : publicKeyAlgorithm;
-					key = ChainValidator.ep(csp.Contains("DSS") ? "DSA" : type, keyLength);
+					key = ChainValidator.NewKey(csp.Contains("DSS") ? "DSA" : type, keyLength);
 				}
 			}
 
-			CertificateSubject request = ChainValidator.f(key, subject, signatureAlgorithm, attributes);
+			CertificateSubject request = ChainValidator.CreateRequest(key, subject, signatureAlgorithm, attributes);
 			return StringUtil2.GetString(StringUtil2.b(request.Der(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
@@ -1005,7 +1005,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		}
 
 		try {
-			result = ChainValidator.g(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
+			result = ChainValidator.SignRequest(sa, j, validityOffset, validityTime, certificate, signatureAlgorithm);
 		} catch (Exception ex) {
 			throw new ApiException(202, "CSR signing failed: " + ApiException.ErrorMessage(ex));
 		}
@@ -1015,7 +1015,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	internal async Task<string> FindCertificateAsync(string sa) {
 		string[] veg;
 		veg = new string[1];
-		certificate = ChainValidator.eG(sa, veg);
+		certificate = ChainValidator.FindInSystemStores(sa, veg);
 		return veg[0];
 	}
 
@@ -1218,7 +1218,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	}
 
 	private CertificateStoreHandler OpenStore() {
-		LogInfo("Opening certificate store: \nStore Type: " + ChainValidator.QC(storeType) + "\nPassword: " + (string.IsNullOrEmpty(password) ? "" : "********"));
+		LogInfo("Opening certificate store: \nStore Type: " + ChainValidator.StoreTypeName(storeType) + "\nPassword: " + (string.IsNullOrEmpty(password) ? "" : "********"));
 		LogStoreContent(storeContent, "Store content");
 		CertificateStoreHandler store = null;
 		// Types 11 and 12 always use the PKCS#7 store, even when the system store is available.
@@ -1357,7 +1357,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								} catch {
 								}
 
-								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(cert.Encoded(), issuer.Encoded())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.IsSignedBy(cert.Encoded(), issuer.Encoded())) {
 									errorStatus = 0;
 									break;
 								}
@@ -1404,7 +1404,7 @@ internal sealed class CertificateManager: CharsetHolder {
 								}
 
 								CertificateChainEntry issuer = fileStore.FindCertificate(root.IssuerName(), CharsetHolder.awa);
-								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.Z(root.Encoded(), issuer.Encoded())) {
+								if (issuer != null && !string.IsNullOrEmpty(issuer.Subject()) && ChainValidator.IsSignedBy(root.Encoded(), issuer.Encoded())) {
 									errorStatus &= ~32;
 									found = true;
 									break;
@@ -1491,7 +1491,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			return;
 
 		if (File.Exists(StringUtil2.Vm(content)))
-			content = ChainValidator.Qa(StringUtil2.Vm(content));
+			content = ChainValidator.ReadFile(StringUtil2.Vm(content));
 
 		if (StringUtil2.VK(content))
 			content = StringUtil2.p(1, content);

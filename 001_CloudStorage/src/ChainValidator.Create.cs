@@ -12,13 +12,13 @@ using System.Text;
 namespace CloudStorage {
 	internal sealed partial class ChainValidator {
 		/// <summary>The private key format of PEM output (KeyFormat): 0 PKCS#8 ("PRIVATE KEY"), 1 PKCS#1 ("RSA PRIVATE KEY").</summary>
-		public static int fkx = 0;
+		public static int PrivateKeyFormat = 0;
 
 		private static readonly string[] StoreTypeNames = { "User", "Machine", "PFXFile", "PFXBlob", "JKSFile", "JKSBlob", "PEMKeyFile", "PEMKeyBlob",
 			"PublicKeyFile", "PublicKeyBlob", "SSHPublicKeyBlob", "P7BFile", "P7BBlob", "SSHPublicKeyFile", "PPKFile", "PPKBlob", "XMLFile", "XMLBlob",
 			"JWKFile", "JWKBlob", "PKCS11" };
 		/// <summary>The name of a store type.</summary>
-		public static string QC(int storeType) {
+		public static string StoreTypeName(int storeType) {
 			if (storeType == 99) return "Auto";
 			return storeType >= 0 && storeType < StoreTypeNames.Length ? StoreTypeNames[storeType] : "Unknown (" + storeType + ")";
 		}
@@ -27,14 +27,14 @@ namespace CloudStorage {
 			"keyAgreement", "keyCertSign", "cRLSign", "encipherOnly", "decipherOnly" };
 		private static int UsageFlag(int index) { return index < 8 ? 0x80 >> index : 0x8000; }
 		/// <summary>The flags of a keyUsage value (first byte, then decipherOnly as 0x8000).</summary>
-		public static int QQ(byte[] keyUsage) {
+		public static int KeyUsageFlagsOf(byte[] keyUsage) {
 			if (keyUsage == null || keyUsage.Length == 0) return 0;
 			var bits = new KeyUsageBitString();
 			bits.Parse(keyUsage);
 			return (bits.Bytes.Length > 0 ? bits.Bytes[0] : 0) | (bits.Bytes.Length > 1 ? bits.Bytes[1] << 8 : 0);
 		}
 		/// <summary>The usage names of flags ("digitalSignature, keyEncipherment").</summary>
-		public static string QM(int flags) {
+		public static string KeyUsageNamesOf(int flags) {
 			var names = new List<string>();
 			for (int i = 0; i < UsageNames.Length; i++) if ((flags & UsageFlag(i)) != 0) names.Add(UsageNames[i]);
 			return string.Join(", ", names.ToArray());
@@ -57,7 +57,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The subjectAltName value as text ("a, b").</summary>
-		public static string et(byte[] altNames) {
+		public static string SubjectAltNameText(byte[] altNames) {
 			var list = new AltNameList();
 			list.Parse(altNames);
 			var names = new List<string>();
@@ -65,7 +65,7 @@ namespace CloudStorage {
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>A subjectAltName extension of names ("host, a@b.c, 10.0.0.1, https://x"; "DNS:", "IP:", "EMAIL:", "URI:" prefixes taken too).</summary>
-		public static CertificateExtension eb(string names) {
+		public static CertificateExtension SubjectAltNameExtension(string names) {
 			var list = new AltNameList();
 			foreach (string raw in (names ?? "").Split(new[] { ',', ';' }, StringSplitOptions.RemoveEmptyEntries)) {
 				string n = raw.Trim();
@@ -85,11 +85,11 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The content of a file.</summary>
-		public static byte[] Qa(string path) { return File.ReadAllBytes(path); }
+		public static byte[] ReadFile(string path) { return File.ReadAllBytes(path); }
 
 		// ---- keys ----
 		/// <summary>A new key of an algorithm ("RSA") and size.</summary>
-		public static PrivateKeyInfo ep(string algorithm, int bits) {
+		public static PrivateKeyInfo NewKey(string algorithm, int bits) {
 			string a = (algorithm ?? "").ToUpperInvariant();
 			if (a.StartsWith("ECDSA", StringComparison.Ordinal)) return EcKey(a.Contains("384") ? 24 : a.Contains("521") ? 25 : 23);
 			if (a.Length > 0 && a != "RSA" && a != "RSA_RSA" && a != "RSAENCRYPTION")
@@ -145,24 +145,24 @@ namespace CloudStorage {
 				Asn1Node.Encode(4, ICertStore.PrivateKeyDer(Rsa(key))));
 		}
 		/// <summary>The private key as PEM text (KeyFormat picks PKCS#8 or PKCS#1); a password is not supported.</summary>
-		public static string eS(PrivateKeyInfo key, string password) {
+		public static string PrivateKeyPem(PrivateKeyInfo key, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private key output is not supported.");
-			if (fkx == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
+			if (PrivateKeyFormat == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
 			return StringUtil2.GetString(StringUtil2.b(Pkcs8Der(key), "PRIVATE KEY"));
 		}
 		/// <summary>The public key as PEM text.</summary>
-		public static string Qy(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
+		public static string PublicKeyPem(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
 		/// <summary>The key as text (the CSRKey setting).</summary>
-		public static string Qh(PrivateKeyInfo key) { return eS(key, ""); }
+		public static string KeyText(PrivateKeyInfo key) { return PrivateKeyPem(key, ""); }
 		/// <summary>Reads a PEM (or base64 DER) private key into key.</summary>
-		public static void et(PrivateKeyInfo key, string text) {
+		public static void ReadPemKey(PrivateKeyInfo key, string text) {
 			text = text ?? "";
 			bool pkcs1 = text.IndexOf("-----BEGIN RSA PRIVATE KEY-----", StringComparison.Ordinal) >= 0;
-			byte[] der = Qv(text, pkcs1 ? "RSA PRIVATE KEY" : "PRIVATE KEY");
-			H(key, der, !pkcs1, false, "");
+			byte[] der = PemDecode(text, pkcs1 ? "RSA PRIVATE KEY" : "PRIVATE KEY");
+			ReadKey(key, der, !pkcs1, false, "");
 		}
 		/// <summary>Reads an encoded key (PKCS#8, or PKCS#1 when pkcs8 is false) into key.</summary>
-		public static void H(PrivateKeyInfo key, byte[] der, bool pkcs8, bool publicOnly, string password) {
+		public static void ReadKey(PrivateKeyInfo key, byte[] der, bool pkcs8, bool publicOnly, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private keys are not supported.");
 			PrivateKeyInfo parsed;
 			try { parsed = PrivateKeyInfo.Parse(der, pkcs8); } catch (ApiException) when (pkcs8) { parsed = PrivateKeyInfo.Parse(der, false); }
@@ -315,31 +315,31 @@ namespace CloudStorage {
 		}
 		/// <summary>Creates a certificate and its key as PFX data: self-signed when issuer is null, else signed by the issuer's key;
 		/// key is the key to sign with (and, self-signed, the certificate's own key); a new one of keyLength bits when null.</summary>
-		public static byte[] J(string subject, int serial, string password, int validityOffset, int validityDays, CertificateHandle issuer, PrivateKeyInfo key, ObjectList2 extensions, int keyLength, string signatureAlgorithm, string publicKeyAlgorithm) {
+		public static byte[] CreateCertificate(string subject, int serial, string password, int validityOffset, int validityDays, CertificateHandle issuer, PrivateKeyInfo key, ObjectList2 extensions, int keyLength, string signatureAlgorithm, string publicKeyAlgorithm) {
 			var list = new List<byte[]>();
 			if (extensions != null)
 				for (int i = 0; i < extensions.C(); i++) {
 					CustomExtension e = (CustomExtension)extensions.C(i);
 					if (!string.IsNullOrEmpty(e.Oid()) && e.Value() != null && e.Value().Length > 0) list.Add(ExtensionDer(e.Oid(), e.Value(), e.Critical()));
 				}
-			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : ep(publicKeyAlgorithm, keyLength);
+			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : NewKey(publicKeyAlgorithm, keyLength);
 			PrivateKeyInfo signingKey = issuer == null ? subjectKey : key ?? issuer.PrivateKey();
 			if (signingKey == null) throw new ApiException(202, "The issuer certificate has no private key.");
 			byte[] cert = Certificate(NameDer(subject), PublicKeyDer(subjectKey), serial, validityOffset, validityDays, issuer == null ? null : issuer.Entry().SubjectDer(), signingKey, list, signatureAlgorithm);
 			return Pfx(cert, subjectKey, password);
 		}
 		/// <summary>A certificate request (PKCS#10) of a key and subject, with attributes (CsrRequestAttribute).</summary>
-		public static CertificateSubject f(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
+		public static CertificateSubject CreateRequest(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
 			var attrs = new List<byte[]>();
 			for (int i = 0; attributes != null && i < attributes.C(); i++) attrs.Add(((CsrRequestAttribute)attributes.C(i)).Encode());
 			byte[] info = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), NameDer(subject), PublicKeyDer(key), Asn1Node.Encode(0xa0, Asn1Node.Concat(attrs.ToArray())));
 			return new CertificateSubject(Signed(info, key, HashName(signatureAlgorithm)));
 		}
 		/// <summary>Signs a certificate request (PEM or DER) with the issuer's key: the certificate as PEM text.</summary>
-		public static string g(byte[] request, int serial, int validityOffset, int validityDays, CertificateHandle issuer, string signatureAlgorithm) {
+		public static string SignRequest(byte[] request, int serial, int validityOffset, int validityDays, CertificateHandle issuer, string signatureAlgorithm) {
 			if (issuer == null || issuer.PrivateKey() == null) throw new ApiException(272, "A certificate with a private key must be specified to sign the request.");
 			string text = Encoding.ASCII.GetString(request);
-			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? Qv(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
+			byte[] der = text.IndexOf("-----BEGIN", StringComparison.Ordinal) >= 0 ? PemDecode(text, text.IndexOf("NEW CERTIFICATE REQUEST", StringComparison.Ordinal) >= 0 ? "NEW CERTIFICATE REQUEST" : "CERTIFICATE REQUEST") : request;
 			Asn1Node info = new Asn1Node(der).Child(0);
 			var extensions = new List<byte[]>();
 			if (info.ChildCount() > 3)
@@ -355,7 +355,7 @@ namespace CloudStorage {
 
 		// ---- export ----
 		/// <summary>A certificate (with its key when asked) in a format: PEM, DER/CER, P7B, PFX/PKCS12, JWK, OpenSSH/SSH (error 292 for others).</summary>
-		public static byte[] E(CertificateContainer container, string format, bool exportKey, string password, Hashtable attributes) {
+		public static byte[] Export(CertificateContainer container, string format, bool exportKey, string password, Hashtable attributes) {
 			CertEntry entry = container.Selected();
 			if (entry == null) throw new ApiException(272, "No certificate to export.");
 			PrivateKeyInfo key = exportKey ? entry.PrivateKey : null;
@@ -366,7 +366,7 @@ namespace CloudStorage {
 				var pem = new StringBuilder();
 				if (comment.Length > 0) pem.Append(comment).Append("\r\n");
 				pem.Append(CertificatePem(entry.Encoded()));
-				if (key != null) pem.Append(eS(key, ""));
+				if (key != null) pem.Append(PrivateKeyPem(key, ""));
 				return StringUtil2.GetBytes(pem.ToString());
 			}
 			case "DER": case "CER": return StringUtil2.W(entry.Encoded());
@@ -417,7 +417,7 @@ namespace CloudStorage {
 
 		/// <summary>Finds a certificate by subject or SHA-1 thumbprint in the user's and machine's stores (MY, ROOT, CA);
 		/// location[0] gets "store type/store name" of the match.</summary>
-		public static CertificateHandle eG(string search, string[] location) {
+		public static CertificateHandle FindInSystemStores(string search, string[] location) {
 			foreach (int type in new[] { 0, 1 })
 				foreach (string name in new[] { "MY", "ROOT", "CA" }) {
 					var store = new FileCertStore();
@@ -425,7 +425,7 @@ namespace CloudStorage {
 						store.OpenStore(type, StringUtil2.GetBytes(name), "");
 						CertEntry hit = store.FindByThumbprint(search) ?? store.FindEntry(search, null);
 						if (hit == null) continue;
-						if (location != null && location.Length > 0) location[0] = QC(type) + "/" + name;
+						if (location != null && location.Length > 0) location[0] = StoreTypeName(type) + "/" + name;
 						return new CertificateHandle(type, name, "", hit.SubjectName());
 					} catch (ApiException) {
 					} finally { store.CloseStore(); }

@@ -57,15 +57,15 @@ namespace CloudStorage
 
         private static ChainElement FindAdjacentCert(ChainElement curr, ObjectList2 certs, bool findIssuer)
         {
-            string currSubject = M(curr.U.C.p.v);
-            string currIssuerName = M(curr.U.C.itc.v);
+            string currSubject = NameHex(curr.U.C.p.v);
+            string currIssuerName = NameHex(curr.U.C.itc.v);
 
             if (findIssuer)
             {
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertSubject = M(currCert.U.C.p.v);
+                    string currCertSubject = NameHex(currCert.U.C.p.v);
                     if (currIssuerName.Equals(currCertSubject))
                     {
                         certs.a(i);
@@ -78,7 +78,7 @@ namespace CloudStorage
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertIssuerName = M(currCert.U.C.itc.v);
+                    string currCertIssuerName = NameHex(currCert.U.C.itc.v);
                     if (currSubject.Equals(currCertIssuerName))
                     {
                         certs.a(i);
@@ -90,7 +90,7 @@ namespace CloudStorage
             return null;
         }
 
-        public static async Task<byte[]> C(string Url, ObjectList2 Headers, byte[] Body)
+        public static async Task<byte[]> DownloadAsync(string Url, ObjectList2 Headers, byte[] Body)
         {
             HttpWebRequest req = null;
             HttpWebResponse resp = null;
@@ -151,12 +151,12 @@ namespace CloudStorage
             return ret;
         }
 
-        public static async System.Threading.Tasks.Task<uint> X(CertificateHandle Context, ObjectList2 Chain, string Subject, string Policy, int Flags, string Purpose, string Usage, string[] Roots, string[] Trusted, int Mode)
+        public static async System.Threading.Tasks.Task<uint> VerifyStrictAsync(CertificateHandle Context, ObjectList2 Chain, string Subject, string Policy, int Flags, string Purpose, string Usage, string[] Roots, string[] Trusted, int Mode)
         {
-            return await ChainValidator.C(Context, Chain, Subject, Policy, Flags, Purpose, Usage, Roots, Trusted, Mode, true);
+            return await ChainValidator.VerifyChainAsync(Context, Chain, Subject, Policy, Flags, Purpose, Usage, Roots, Trusted, Mode, true);
         }
 
-        public static async System.Threading.Tasks.Task<uint> C(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
+        public static async System.Threading.Tasks.Task<uint> VerifyChainAsync(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
         {
             uint retval = HostNameMatcher.iie;
             Errors[0] = "OK";
@@ -192,7 +192,7 @@ namespace CloudStorage
                 {
                     if (!StringUtil2.IsNullOrEmpty(Host))
                     {
-                        string[] arr = ChainValidator.Qw(Host);
+                        string[] arr = ChainValidator.PemCertificates(Host);
                         ObjectList2 al = new ObjectList2();
                         for (int i = 0; i < arr.Length; i++)
                         {
@@ -215,30 +215,30 @@ namespace CloudStorage
                         if ((Options & 4) != 0 || (Options & 8) != 0)
                         {
                             bool throw_errors = (Options & 8) != 0;
-                            await ChainValidator.C(Certificate, certIssuer, Chain, Host, throw_errors);
+                            await ChainValidator.CheckOcspAsync(Certificate, certIssuer, Chain, Host, throw_errors);
                         }
 
                         if ((Options & 1) != 0 || (Options & 2) != 0)
                         {
                             bool throw_errors = (Options & 2) != 0;
                             // verify server cert
-                            await ChainValidator.X(Certificate, 0, certIssuer, Chain, Host, throw_errors);
+                            await ChainValidator.CheckCrlAsync(Certificate, 0, certIssuer, Chain, Host, throw_errors);
 
                             // verify the other certificates of the chain
                             for (int i = 1; i < Chain.Count; i++)
                             {
                                 CertificateHandle currChainCert = new CertificateHandle(9, (string)Chain[i], "", "*");
-                                await ChainValidator.X(currChainCert, i, certIssuer, Chain, Host, false);
+                                await ChainValidator.CheckCrlAsync(currChainCert, i, certIssuer, Chain, Host, false);
                                 currChainCert = null;
                             }
 
                             if (!StringUtil2.IsNullOrEmpty(Host))
                             {
-                                string[] arrHost = ChainValidator.Qw(Host);
+                                string[] arrHost = ChainValidator.PemCertificates(Host);
                                 for (int i = 1; i < arrHost.Length; i++)
                                 {
                                     CertificateHandle currHostCert = new CertificateHandle(9, arrHost[i], "", "*");
-                                    await ChainValidator.X(currHostCert, i, certIssuer, Chain, Host, false);
+                                    await ChainValidator.CheckCrlAsync(currHostCert, i, certIssuer, Chain, Host, false);
                                     currHostCert = null;
                                 }
                                 arrHost = null;
@@ -274,21 +274,21 @@ namespace CloudStorage
             {
                 string sigAlg = Certificate.SignatureAlgorithm().Trim();
                 bool supported = true;
-                if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "dsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "dsa-with-sha256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "dsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "md5", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "rsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.Z(AllowedAlgorithms, "sha1", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.Z(AllowedAlgorithms, "sha224", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.Z(AllowedAlgorithms, "sha256", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.Z(AllowedAlgorithms, "sha384", "ecdsa");
-                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.Z(AllowedAlgorithms, "sha512", "ecdsa");
+                if (StringUtil2.EqualsIgnoreCase(sigAlg, "sha1RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "DATA_STRUCTURE")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "dsa-with-sha256")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "dsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_MD5RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "md5", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA1RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA256RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA384RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha384", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA512RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha512", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "RSA_SHA224RSA")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha224", "rsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA1")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha1", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA224")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha224", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA256")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha256", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA384")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha384", "ecdsa");
+                else if (StringUtil2.EqualsIgnoreCase(sigAlg, "ECDSA_SHA512")) supported = ChainValidator.IsAlgorithmAllowed(AllowedAlgorithms, "sha512", "ecdsa");
                 else
                 {
                     Errors[0] = "Unrecognized server certificate signature algorithm (" + sigAlg + ").";
@@ -306,7 +306,7 @@ namespace CloudStorage
             return retval;
         }
 
-        private static async System.Threading.Tasks.Task<bool> X(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
+        private static async System.Threading.Tasks.Task<bool> CheckCrlAsync(CertificateHandle Certificate, int StartIndex, CertificateHandle Issuer, ObjectList2 Endpoints, string CrlHostname, bool ThrowOnError)
         {
 
             ObjectList2 cdps = Certificate.CrlDistributionPoints();
@@ -327,7 +327,7 @@ namespace CloudStorage
 
                 // Download CRL
                 CrlInfo crl = new CrlInfo();
-                byte[] crlBuf = await ChainValidator.C(url, null, null);
+                byte[] crlBuf = await ChainValidator.DownloadAsync(url, null, null);
                 if (crlBuf == null || crlBuf.Length == 0)
                 {
                     if (ThrowOnError)
@@ -347,7 +347,7 @@ namespace CloudStorage
                     for (int j = StartIndex; j < arrCerts.Length; j++)
                     {
                         CertificateHandle currCert = arrCerts[j];
-                        string currHash = eG(currCert.SubjectName());
+                        string currHash = NameHash(currCert.SubjectName());
                         if (crl.e.Equals(currHash))
                         {
                             certIssuer = currCert;
@@ -363,11 +363,11 @@ namespace CloudStorage
                     // assume it is the targetHost cert
                     if (!StringUtil2.IsNullOrEmpty(CrlHostname))
                     {
-                        string[] hostArr = ChainValidator.Qw(CrlHostname);
+                        string[] hostArr = ChainValidator.PemCertificates(CrlHostname);
                         for (int j = 0; j < hostArr.Length; j++)
                         {
                             CertificateHandle currCert = new CertificateHandle(7, hostArr[j], "", "*");
-                            string currHash = eG(currCert.SubjectName());
+                            string currHash = NameHash(currCert.SubjectName());
                             if (crl.e.Equals(currHash))
                             {
                                 certIssuer = currCert;
@@ -386,7 +386,7 @@ namespace CloudStorage
                         return false;
                 }
 
-                bool sucess = ChainValidator.R(crl.m, crl.g, crl.v, certIssuer);
+                bool sucess = ChainValidator.IssuerVerifies(crl.m, crl.g, crl.v, certIssuer);
                 if (!sucess)
                     throw new ApiException(280, "Server CRL cert signature mismatched.");
 
@@ -396,7 +396,7 @@ namespace CloudStorage
                     byte[] certSn = StringUtil2.Vx(Certificate.SerialNumber());
                     for (int j = 0; j < crl.fnj.Count; j++)
                     {
-                        if (ChainValidator.eC((byte[])crl.fnj[j], certSn))
+                        if (ChainValidator.SameSerial((byte[])crl.fnj[j], certSn))
                         {
                             throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.p[j]?.ToString());
                         }
@@ -408,7 +408,7 @@ namespace CloudStorage
             return true;
         }
 
-        private static async System.Threading.Tasks.Task<bool> C(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
+        private static async System.Threading.Tasks.Task<bool> CheckOcspAsync(CertificateHandle Certificate, CertificateHandle Issuer, ObjectList2 Chain, string Host, bool ThrowOnError)
         {
             ObjectList2 aiaLocations = Certificate.AuthorityInfoAccess();
             if (aiaLocations.Count == 0)
@@ -447,7 +447,7 @@ namespace CloudStorage
             }
 
             // Find Issuer
-            string certIssuerName = ChainValidator.eG(Certificate.IssuerName());
+            string certIssuerName = ChainValidator.NameHash(Certificate.IssuerName());
 
             CertificateHandle certIssuer = null;
             if (Chain.Count > 1)
@@ -456,7 +456,7 @@ namespace CloudStorage
                 for (int i = 0; i < arrCerts.Length; i++)
                 {
                     CertificateHandle currCert = arrCerts[i];
-                    string currName = ChainValidator.eG(currCert.SubjectName());
+                    string currName = ChainValidator.NameHash(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -470,11 +470,11 @@ namespace CloudStorage
             {
                 // if we have not find the issuer cert in the certificate chain.
                 // It may be the targetHost cert
-                string[] arrHost = ChainValidator.Qw(Host);
+                string[] arrHost = ChainValidator.PemCertificates(Host);
                 for (int i = 0; i < arrHost.Length; i++)
                 {
                     CertificateHandle currCert = new CertificateHandle(7, arrHost[i], "", "*");
-                    string currName = ChainValidator.eG(currCert.SubjectName());
+                    string currName = ChainValidator.NameHash(currCert.SubjectName());
                     if (certIssuerName.Equals(currName))
                     {
                         certIssuer = currCert;
@@ -487,7 +487,7 @@ namespace CloudStorage
             // If we cannot find the issuer of target cert, download the issuer cert from the issuer url
             if (certIssuer == null && origIssuerUrl.Length > 0)
             {
-                byte[] issuerBuf = await ChainValidator.C(origIssuerUrl, null, null);
+                byte[] issuerBuf = await ChainValidator.DownloadAsync(origIssuerUrl, null, null);
                 if (issuerBuf == null || issuerBuf.Length == 0)
                 {
                     if (ThrowOnError)
@@ -515,7 +515,7 @@ namespace CloudStorage
             headers.Add("Content-Type");
             headers.Add("application/ocsp-request");
 
-            byte[] retBuf = await ChainValidator.C(origOCSPUrl, headers, reqBuf);
+            byte[] retBuf = await ChainValidator.DownloadAsync(origOCSPUrl, headers, reqBuf);
             if (retBuf == null || retBuf.Length == 0)
             {
                 if (ThrowOnError)

@@ -344,7 +344,7 @@ namespace CloudStorage {
 				// Suites for which fn() holds take the group from the certificate's own key. Other
 				// suites use the first group shared with the client.
 				if (CipherSuite.fn()) {
-					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.S(bur)).fco);
+					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).fco);
 				} else if (MatchedPeerGroups.Count == 0) {
 					await cM(2, 40);
 					throw new ApiException(278, "Could not agree on a group");

@@ -81,7 +81,7 @@ namespace CloudStorage
             {
                 HandshakeHashContext keyHolder = HandshakeHashContext.W();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
-                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.S(bun.iin);
+                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.iin);
                 keyParams.D(certWrapper);
                 bun.j = keyHolder;
                 keyHolder = null;

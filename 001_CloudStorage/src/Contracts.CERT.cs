@@ -115,7 +115,7 @@ namespace CloudStorage {
 		/// <summary>The chain to send with the certificate: the certificate, then each issuer found in its store or in the extra PEM certificates.</summary>
 		public CertificateHandle[] Chain(string extraCertificates) {
 			var pool = Entries();
-			foreach (string pem in CertHelper.SplitPem(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.Qv(pem, "CERTIFICATE")));
+			foreach (string pem in CertHelper.SplitPem(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.PemDecode(pem, "CERTIFICATE")));
 			var chain = new List<CertificateHandle> { this };
 			CertEntry current = entry;
 			for (int depth = 0; depth < 10 && current != null && !StringUtil2.mg(current.SubjectDer(), current.IssuerDer()); depth++) {
@@ -239,9 +239,9 @@ namespace CloudStorage {
 		/// <summary>Sets the key usage by names ("digitalSignature, keyEncipherment").</summary>
 		public void SetKeyUsageNames(string usage) { SetKeyUsage(ChainValidator.UsageFlags(usage)); }
 		/// <summary>Sets the subject alternative names ("" removes them).</summary>
-		public void SetSubjectAltNames(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.eb(names).Value()); }
+		public void SetSubjectAltNames(string names) { SetExtension("2.5.29.17", string.IsNullOrEmpty(names) ? null : ChainValidator.SubjectAltNameExtension(names).Value()); }
 		/// <summary>Sets the extended key usage OIDs ("" removes it).</summary>
-		public void SetExtendedKeyUsage(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.Qe(usage)); }
+		public void SetExtendedKeyUsage(string usage) { SetExtension("2.5.29.37", string.IsNullOrEmpty(usage) ? null : ChainValidator.EncodeExtendedKeyUsage(usage)); }
 
 		private byte[] Extension(string oid) {
 			if (entry != null) foreach (CertExtension e in entry.Extensions()) if (e.GetName() == oid) return e.GetValue();
@@ -372,29 +372,29 @@ namespace CloudStorage {
 	/// <summary>ChainValidator's members that the other files call and ChainValidator.cs does not hold.</summary>
 	internal sealed partial class ChainValidator {
 		/// <summary>The elliptic-curve or EdDSA key of a certificate (curve code and point, and the private scalar when held).</summary>
-		public static ServerKey S(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
-		public static ServerKey n(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
+		public static ServerKey EcKeyOf(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
+		public static ServerKey EdKeyOf(CertificateHandle certificate) { return CertificateWrapper.Of(certificate); }
 		/// <summary>The PEM certificates of a text.</summary>
 		public static string[] SplitCertificates(string text) { return CertHelper.SplitPem(text); }
-		public static string[] Qw(string text) { return SplitCertificates(text); }
+		public static string[] PemCertificates(string text) { return SplitCertificates(text); }
 		/// <summary>Verifies a certificate and its chain (see C).</summary>
 		public static uint Verify(CertificateHandle certificate, ObjectList2 chain, string host, string usage, int flags, string crl, string ocsp, string[] trusted, string[] extra, int options) {
-			return C(certificate, chain, host, usage, flags, crl, ocsp, trusted, extra, options, false).GetAwaiter().GetResult();
+			return VerifyChainAsync(certificate, chain, host, usage, flags, crl, ocsp, trusted, extra, options, false).GetAwaiter().GetResult();
 		}
 		/// <summary>True when two serial numbers are equal (leading zeros aside).</summary>
-		public static bool eC(byte[] a, byte[] b) { return StringUtil2.mg(new KeyNumber(a).Bytes(), new KeyNumber(b).Bytes()); }
+		public static bool SameSerial(byte[] a, byte[] b) { return StringUtil2.mg(new KeyNumber(a).Bytes(), new KeyNumber(b).Bytes()); }
 		/// <summary>The hash of a distinguished name's text (SHA-1, hex), to compare names.</summary>
-		public static string eG(string name) { return StringUtil2.ToHex(StringUtil2.p(7, StringUtil2.GetBytes((name ?? "").Trim().ToUpperInvariant()))); }
+		public static string NameHash(string name) { return StringUtil2.ToHex(StringUtil2.p(7, StringUtil2.GetBytes((name ?? "").Trim().ToUpperInvariant()))); }
 		/// <summary>A name's encoding as text (hex), to compare names.</summary>
-		private static string M(byte[] name) { return StringUtil2.ToHex(name); }
+		private static string NameHex(byte[] name) { return StringUtil2.ToHex(name); }
 		/// <summary>True when the issuer's key verifies a signature over data.</summary>
-		public static bool R(byte[] data, string algorithm, byte[] signature, CertificateHandle issuer) {
+		public static bool IssuerVerifies(byte[] data, string algorithm, byte[] signature, CertificateHandle issuer) {
 			return VerifySignature(data, algorithm, signature, issuer.Entry().PublicKey());
 		}
 		/// <summary>True when the issuer's encoded certificate verifies the certificate's signature.</summary>
-		public static bool Z(byte[] certificate, byte[] issuer) { return ChainVerifier.Verifies(new CertEntry(certificate), new CertEntry(issuer)); }
+		public static bool IsSignedBy(byte[] certificate, byte[] issuer) { return ChainVerifier.Verifies(new CertEntry(certificate), new CertEntry(issuer)); }
 		/// <summary>True when the allowed algorithms ("sha256rsa, ..." or "*") name the hash with the key algorithm.</summary>
-		public static bool Z(string allowed, string hash, string keyAlgorithm) {
+		public static bool IsAlgorithmAllowed(string allowed, string hash, string keyAlgorithm) {
 			foreach (string a in allowed.Split(',')) {
 				string n = a.Trim().ToLowerInvariant();
 				if (n == "*" || n == hash + keyAlgorithm || n == hash + "with" + keyAlgorithm || n == keyAlgorithm + "-" + hash || n == hash) return true;
@@ -402,11 +402,11 @@ namespace CloudStorage {
 			return false;
 		}
 		/// <summary>An extendedKeyUsage value as comma-separated OIDs.</summary>
-		public static string Qv(byte[] data) { return CertHelper.ExtendedKeyUsageText(data); }
+		public static string ExtendedKeyUsageText(byte[] data) { return CertHelper.ExtendedKeyUsageText(data); }
 		/// <summary>DER data as PEM text of a certificate.</summary>
 		public static string CertificatePem(byte[] data) { return StringUtil2.GetString(StringUtil2.b(data, "CERTIFICATE")); }
 		/// <summary>The DER data of a PEM block with a label.</summary>
-		public static byte[] Qv(string text, string label) {
+		public static byte[] PemDecode(string text, string label) {
 			string begin = "-----BEGIN " + label + "-----", end = "-----END " + label + "-----";
 			int b = text.IndexOf(begin, StringComparison.Ordinal);
 			if (b < 0) return Convert.FromBase64String(text.Trim());
@@ -414,7 +414,7 @@ namespace CloudStorage {
 			return Convert.FromBase64String(text.Substring(b + begin.Length, e - b - begin.Length).Replace("\r", "").Replace("\n", "").Trim());
 		}
 		/// <summary>An extendedKeyUsage value from comma-separated OIDs.</summary>
-		public static byte[] Qe(string text) { return CertHelper.EncodeExtendedKeyUsage(text); }
+		public static byte[] EncodeExtendedKeyUsage(string text) { return CertHelper.EncodeExtendedKeyUsage(text); }
 
 		/// <summary>True when a public key verifies a signature (RSA PKCS#1 v1.5 or ECDSA) over data.</summary>
 		public static bool VerifySignature(byte[] data, string signatureOid, byte[] signature, PublicKeyInfo key) {

@@ -186,7 +186,7 @@ namespace CloudStorage {
               // The host name is passed only on the server side and only while bit 31 of bvc is
               // clear; bvd is passed only on the server side when ut() holds. Otherwise empty
               // strings are passed.
-              resultAwaiter=ChainValidator.C(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.ut())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
+              resultAwaiter=ChainValidator.VerifyChainAsync(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.ut())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
               if(!resultAwaiter.IsCompleted) {
                 State=i=0;
                 ResultAwaiter=resultAwaiter;machine=this;

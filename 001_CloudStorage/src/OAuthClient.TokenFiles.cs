@@ -117,7 +117,7 @@ namespace CloudStorage {
               // needsRewrite marks the span between the two locked calls, so the finally block
               // repeats the second call if reading throws in between.
               needsRewrite = true;
-              byte[] fileBytes = ChainValidator.Qa(Xi);
+              byte[] fileBytes = ChainValidator.ReadFile(Xi);
               await ab(Xi);
               needsRewrite = false;
               string fileText = StringUtil2.GetString(fileBytes);

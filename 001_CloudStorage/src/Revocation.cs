@@ -32,7 +32,7 @@ namespace CloudStorage {
 			v = crl.Child(2).ContentFrom(1);
 			int i = tbs.Child(0).Tag() == 2 ? 1 : 0;
 			i++; // signature algorithm
-			e = ChainValidator.eG(CertEntry.NameText(tbs.Child(i++), true));
+			e = ChainValidator.NameHash(CertEntry.NameText(tbs.Child(i++), true));
 			i++; // thisUpdate
 			if (i < tbs.ChildCount() && (tbs.Child(i).Tag() == 0x17 || tbs.Child(i).Tag() == 0x18)) i++;
 			if (i < tbs.ChildCount() && tbs.Child(i).Tag() == 0x30) {

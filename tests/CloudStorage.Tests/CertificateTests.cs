@@ -57,12 +57,12 @@ namespace CloudStorage.Tests {
         var chain = new ObjectList2();
         chain.Add(trusted);
         string[] messages = new string[1], errors = new string[1];
-        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "www.example.test", "", messages, errors, 0, false).Result);
-        Assert.Equal(0u, ChainValidator.C(der, chain, trusted, "", 0, "a.files.example.test", "", messages, errors, 0, false).Result);
-        Assert.Equal(275u, ChainValidator.C(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(0u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(0u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "a.files.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(275u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
         Assert.Equal("Server name does not match server certificate", errors[0]);
         // Without the certificate among the trusted ones, the chain ends in an untrusted root.
-        Assert.Equal(HostNameMatcher.Q, ChainValidator.C(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(HostNameMatcher.Q, ChainValidator.VerifyChainAsync(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
       } finally {
         Directory.Delete(dir, true);
       }
