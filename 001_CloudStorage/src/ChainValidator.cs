@@ -57,15 +57,15 @@ namespace CloudStorage
 
         private static ChainElement FindAdjacentCert(ChainElement curr, ObjectList2 certs, bool findIssuer)
         {
-            string currSubject = NameHex(curr.U.C.p.v);
-            string currIssuerName = NameHex(curr.U.C.itc.v);
+            string currSubject = NameHex(curr.Record.Tbs.Subject.Der);
+            string currIssuerName = NameHex(curr.Record.Tbs.Issuer.Der);
 
             if (findIssuer)
             {
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertSubject = NameHex(currCert.U.C.p.v);
+                    string currCertSubject = NameHex(currCert.Record.Tbs.Subject.Der);
                     if (currIssuerName.Equals(currCertSubject))
                     {
                         certs.a(i);
@@ -78,7 +78,7 @@ namespace CloudStorage
                 for (int i = 0; i < certs.Count; i++)
                 {
                     ChainElement currCert = (ChainElement)certs[i];
-                    string currCertIssuerName = NameHex(currCert.U.C.itc.v);
+                    string currCertIssuerName = NameHex(currCert.Record.Tbs.Issuer.Der);
                     if (currSubject.Equals(currCertIssuerName))
                     {
                         certs.a(i);
@@ -180,7 +180,7 @@ namespace CloudStorage
             try
             {
                 ChainVerifier verifier = new ChainVerifier();
-                verifier.J(IsStrict);
+                verifier.SetStrict(IsStrict);
 
                 CertificateHandle certIssuer = Certificate;
                 if (Chain.Count > 1 && strChain.Length > 0)
@@ -200,11 +200,11 @@ namespace CloudStorage
                             al.Add(currCert);
                         }
 
-                        verifier.p(al);
+                        verifier.AddRoots(al);
                         arr = null;
                         al = null;
                     }
-                    if (verifier.v(certIssuer, Usage, Flags) != 0)
+                    if (verifier.Verify(certIssuer, Usage, Flags) != 0)
                     {
                         retval = HostNameMatcher.Q;
                         Errors[0] = "A certification chain processed correctly but terminated in a root certificate not trusted by the trust provider.";
@@ -336,7 +336,7 @@ namespace CloudStorage
                         return false;
                 }
 
-                crl.K(crlBuf);
+                crl.Parse(crlBuf);
                 crlBuf = null;
 
                 // Find cert which issues CRL
@@ -348,7 +348,7 @@ namespace CloudStorage
                     {
                         CertificateHandle currCert = arrCerts[j];
                         string currHash = NameHash(currCert.SubjectName());
-                        if (crl.e.Equals(currHash))
+                        if (crl.IssuerNameHash.Equals(currHash))
                         {
                             certIssuer = currCert;
                             break;
@@ -368,7 +368,7 @@ namespace CloudStorage
                         {
                             CertificateHandle currCert = new CertificateHandle(7, hostArr[j], "", "*");
                             string currHash = NameHash(currCert.SubjectName());
-                            if (crl.e.Equals(currHash))
+                            if (crl.IssuerNameHash.Equals(currHash))
                             {
                                 certIssuer = currCert;
                                 break;
@@ -386,19 +386,19 @@ namespace CloudStorage
                         return false;
                 }
 
-                bool sucess = ChainValidator.IssuerVerifies(crl.m, crl.g, crl.v, certIssuer);
+                bool sucess = ChainValidator.IssuerVerifies(crl.Tbs, crl.SignatureAlgorithm, crl.Signature, certIssuer);
                 if (!sucess)
                     throw new ApiException(280, "Server CRL cert signature mismatched.");
 
-                if (crl.fnj.Count > 0)
+                if (crl.RevokedSerials.Count > 0)
                 {
                     // check CRL from each
                     byte[] certSn = StringUtil2.Vx(Certificate.SerialNumber());
-                    for (int j = 0; j < crl.fnj.Count; j++)
+                    for (int j = 0; j < crl.RevokedSerials.Count; j++)
                     {
-                        if (ChainValidator.SameSerial((byte[])crl.fnj[j], certSn))
+                        if (ChainValidator.SameSerial((byte[])crl.RevokedSerials[j], certSn))
                         {
-                            throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.p[j]?.ToString());
+                            throw new ApiException(280, "The certificate was revoked. The revocation date is: " + crl.RevocationDates[j]?.ToString());
                         }
                     }
                     certSn = null;
@@ -426,13 +426,13 @@ namespace CloudStorage
             {
                 string currAuthInfo = (string)aiaLocations[j];
                 AccessDescription currAuthLoc = (AccessDescription)aiaLocations[j + 1];
-                if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.1") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.1") && (currAuthLoc.Uri.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.Uri.StartsWith("https://", StringComparison.Ordinal)))
                 {
-                    origOCSPUrl = currAuthLoc.W;
+                    origOCSPUrl = currAuthLoc.Uri;
                 }
-                else if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.2") && (currAuthLoc.W.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.W.StartsWith("https://", StringComparison.Ordinal)))
+                else if (currAuthInfo.Equals("1.3.6.1.5.5.7.48.2") && (currAuthLoc.Uri.StartsWith("http://", StringComparison.Ordinal) || currAuthLoc.Uri.StartsWith("https://", StringComparison.Ordinal)))
                 {
-                    origIssuerUrl = currAuthLoc.W;
+                    origIssuerUrl = currAuthLoc.Uri;
                 }
 
                 if (origOCSPUrl.Length > 0 && origIssuerUrl.Length > 0) break;
@@ -507,9 +507,9 @@ namespace CloudStorage
             }
 
             OcspRequest ocspReq = new OcspRequest();
-            ocspReq.U(certIssuer.Encoded());
-            ocspReq.Y(Certificate.Encoded());
-            byte[] reqBuf = ocspReq.H();
+            ocspReq.SetIssuer(certIssuer.Encoded());
+            ocspReq.SetCertificate(Certificate.Encoded());
+            byte[] reqBuf = ocspReq.Encode();
 
             ObjectList2 headers = new ObjectList2();
             headers.Add("Content-Type");
@@ -524,17 +524,17 @@ namespace CloudStorage
                     return false;
             }
 
-            ocspReq.M(retBuf);
-            ObjectList2 respSigs = ocspReq.g();
+            ocspReq.ParseResponse(retBuf);
+            ObjectList2 respSigs = ocspReq.Responses();
             if (respSigs.Count != 1)
                 throw new ApiException(280, "OCSP response doesn't match request");
 
             OcspSingleResponse firstSig = (OcspSingleResponse)respSigs[0];
-            if (firstSig.m != 0)
+            if (firstSig.Status != 0)
             {
-                if (firstSig.m == 1)
-                    throw new ApiException(280, "The certificate was revoked. The revocation date is: " + firstSig.K + ". Reason: " + firstSig.p.ToString());
-                else if (firstSig.m == 2)
+                if (firstSig.Status == 1)
+                    throw new ApiException(280, "The certificate was revoked. The revocation date is: " + firstSig.RevocationTime + ". Reason: " + firstSig.Reason.ToString());
+                else if (firstSig.Status == 2)
                     throw new ApiException(280, "Unknown certificate");
             }
 

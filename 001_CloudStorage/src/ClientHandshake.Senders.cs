@@ -455,7 +455,7 @@ namespace CloudStorage {
 						}
 
 						CaSource = new ChainVerifier();
-						CaList = CaSource.x();
+						CaList = CaSource.RootNames();
 						// Remembers where the two-byte total length sits. A zero is written there
 						// first and patched once the list has been sized.
 						LengthOffset = Message.GetPosition();

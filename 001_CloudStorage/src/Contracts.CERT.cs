@@ -159,7 +159,7 @@ namespace CloudStorage {
 				var name = new GeneralName();
 				name.Parse(root.Child(i).Child(1).Der);
 				list.Add(root.Child(i).Child(0).DottedOid());
-				list.Add(new AccessDescription { W = name.Text ?? "" });
+				list.Add(new AccessDescription { Uri = name.Text ?? "" });
 			}
 			return list;
 		}

@@ -5,20 +5,20 @@ using System.Security.Cryptography.X509Certificates;
 namespace CloudStorage {
 	/// <summary>One access description of an authorityInfoAccess extension: W is its URI.</summary>
 	internal sealed class AccessDescription {
-		public string W = "";
+		public string Uri = "";
 	}
 
 	/// <summary>A parsed CRL: e the hash of its issuer's name, m the signed part, g its signature algorithm,
 	/// v the signature, fnj the revoked serial numbers and p their revocation dates.</summary>
 	internal sealed class CrlInfo {
-		public string e = "";
-		public byte[] m = Constants.j;
-		public string g = "";
-		public byte[] v = Constants.j;
-		public ObjectList2 fnj = new ObjectList2();
-		public ObjectList2 p = new ObjectList2();
+		public string IssuerNameHash = "";
+		public byte[] Tbs = Constants.j;
+		public string SignatureAlgorithm = "";
+		public byte[] Signature = Constants.j;
+		public ObjectList2 RevokedSerials = new ObjectList2();
+		public ObjectList2 RevocationDates = new ObjectList2();
 
-		public void K(byte[] data) {
+		public void Parse(byte[] data) {
 			string text = System.Text.Encoding.ASCII.GetString(data);
 			int b = text.IndexOf("-----BEGIN X509 CRL-----", StringComparison.Ordinal);
 			if (b >= 0) {
@@ -27,19 +27,19 @@ namespace CloudStorage {
 			}
 			Asn1Node crl = new Asn1Node(data);
 			Asn1Node tbs = crl.Child(0);
-			m = tbs.Der;
-			g = crl.Child(1).Child(0).DottedOid();
-			v = crl.Child(2).ContentFrom(1);
+			Tbs = tbs.Der;
+			SignatureAlgorithm = crl.Child(1).Child(0).DottedOid();
+			Signature = crl.Child(2).ContentFrom(1);
 			int i = tbs.Child(0).Tag() == 2 ? 1 : 0;
 			i++; // signature algorithm
-			e = ChainValidator.NameHash(CertEntry.NameText(tbs.Child(i++), true));
+			IssuerNameHash = ChainValidator.NameHash(CertEntry.NameText(tbs.Child(i++), true));
 			i++; // thisUpdate
 			if (i < tbs.ChildCount() && (tbs.Child(i).Tag() == 0x17 || tbs.Child(i).Tag() == 0x18)) i++;
 			if (i < tbs.ChildCount() && tbs.Child(i).Tag() == 0x30) {
 				Asn1Node revoked = tbs.Child(i);
 				for (int r = 0; r < revoked.ChildCount(); r++) {
-					fnj.Add(revoked.Child(r).Child(0).ContentFrom(0));
-					p.Add(revoked.Child(r).Child(1).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")));
+					RevokedSerials.Add(revoked.Child(r).Child(0).ContentFrom(0));
+					RevocationDates.Add(revoked.Child(r).Child(1).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US")));
 				}
 			}
 		}
@@ -47,9 +47,9 @@ namespace CloudStorage {
 
 	/// <summary>The status of one certificate in an OCSP response: m 0 good, 1 revoked, 2 unknown; K the revocation time, p the reason.</summary>
 	internal sealed class OcspSingleResponse {
-		public int m;
-		public string K = "";
-		public int p;
+		public int Status;
+		public string RevocationTime = "";
+		public int Reason;
 	}
 
 	/// <summary>An OCSP request for one certificate (U: the issuer's encoding, Y: the certificate's), and its response.</summary>
@@ -57,11 +57,11 @@ namespace CloudStorage {
 		private CertEntry issuer, certificate;
 		private readonly ObjectList2 responses = new ObjectList2();
 
-		public void U(byte[] issuerDer) { issuer = new CertEntry(issuerDer); }
-		public void Y(byte[] certDer) { certificate = new CertEntry(certDer); }
+		public void SetIssuer(byte[] issuerDer) { issuer = new CertEntry(issuerDer); }
+		public void SetCertificate(byte[] certDer) { certificate = new CertEntry(certDer); }
 
 		/// <summary>The encoded OCSPRequest.</summary>
-		public byte[] H() {
+		public byte[] Encode() {
 			byte[] keyBits = new Asn1Node(issuer.PublicKey().Encoded).Child(1).ContentFrom(1);
 			byte[] certId = Asn1Node.Sequence(
 				Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }),
@@ -72,7 +72,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Parses an OCSPResponse.</summary>
-		public void M(byte[] data) {
+		public void ParseResponse(byte[] data) {
 			Asn1Node resp = new Asn1Node(data);
 			long status = resp.Child(0).Int();
 			if (status != 0) throw new ApiException(280, "OCSP server returned an error status: " + status);
@@ -83,16 +83,16 @@ namespace CloudStorage {
 			responses.Clear();
 			for (int r = 0; r < list.ChildCount(); r++) {
 				Asn1Node status2 = list.Child(r).Child(1);
-				var single = new OcspSingleResponse { m = status2.Tag() & 0x1f };
-				if (single.m == 1) {
-					single.K = status2.Child(0).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));
-					if (status2.ChildCount() > 1) single.p = (int)new Asn1Node(status2.Child(1).ContentFrom(0)).Int();
+				var single = new OcspSingleResponse { Status = status2.Tag() & 0x1f };
+				if (single.Status == 1) {
+					single.RevocationTime = status2.Child(0).Time().ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));
+					if (status2.ChildCount() > 1) single.Reason = (int)new Asn1Node(status2.Child(1).ContentFrom(0)).Int();
 				}
 				responses.Add(single);
 			}
 		}
 		/// <summary>The single responses.</summary>
-		public ObjectList2 g() { return responses; }
+		public ObjectList2 Responses() { return responses; }
 	}
 
 	/// <summary>Verifies that a certificate chains, signature by signature, to a trusted root: one of the roots
@@ -101,11 +101,11 @@ namespace CloudStorage {
 		private bool strict;
 		private readonly List<CertEntry> trusted = new List<CertEntry>();
 
-		public void J(bool value) { strict = value; }
-		public void p(ObjectList2 roots) { foreach (CertificateHandle h in roots) if (h.Entry() != null) trusted.Add(h.Entry()); }
+		public void SetStrict(bool value) { strict = value; }
+		public void AddRoots(ObjectList2 roots) { foreach (CertificateHandle h in roots) if (h.Entry() != null) trusted.Add(h.Entry()); }
 
 		/// <summary>The subject names (DER) of the trusted roots, as a CertificateRequest lists them.</summary>
-		public ObjectList2 x() {
+		public ObjectList2 RootNames() {
 			var names = new ObjectList2();
 			foreach (CertEntry r in Roots()) names.Add(r.SubjectDer());
 			return names;
@@ -124,7 +124,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>0: trusted; 1: no trusted root; 2: a signature does not verify; 3: the usage is not allowed; 4: an issuer is no CA.</summary>
-		public int v(CertificateHandle chain, string usage, int flags) {
+		public int Verify(CertificateHandle chain, string usage, int flags) {
 			CertEntry current = chain.Entry();
 			if (current == null) return 1;
 			if (!string.IsNullOrEmpty(usage)) {
@@ -165,13 +165,13 @@ namespace CloudStorage {
 
 	/// <summary>One certificate of a chain as the chain ordering reads it: U.C.p.v is its subject's encoding, U.C.itc.v its issuer's.</summary>
 	internal sealed class ChainElement {
-		public ChainRecord U;
+		public ChainRecord Record;
 		public ChainElement(byte[] der) {
 			var entry = new CertEntry(der);
-			U = new ChainRecord { Der = der, C = new ChainTbs { p = new ChainName { v = entry.SubjectDer() }, itc = new ChainName { v = entry.IssuerDer() } } };
+			Record = new ChainRecord { Der = der, Tbs = new ChainTbs { Subject = new ChainName { Der = entry.SubjectDer() }, Issuer = new ChainName { Der = entry.IssuerDer() } } };
 		}
 	}
-	internal sealed class ChainRecord { public byte[] Der; public ChainTbs C; }
-	internal sealed class ChainTbs { public ChainName p, itc; }
-	internal sealed class ChainName { public byte[] v; }
+	internal sealed class ChainRecord { public byte[] Der; public ChainTbs Tbs; }
+	internal sealed class ChainTbs { public ChainName Subject, Issuer; }
+	internal sealed class ChainName { public byte[] Der; }
 }
