@@ -144,7 +144,7 @@ namespace CloudStorage {
 
 		/// <summary>An RSAPrivateKey (PKCS#1) encoding.</summary>
 		public static byte[] PrivateKeyDer(RSAParameters p) {
-			Func<byte[], byte[]> i = v => Asn1Node.Encode(2, new KeyNumber(v).C().Length == 0 ? new byte[1] : new KeyNumber(v).C());
+			Func<byte[], byte[]> i = v => Asn1Node.Encode(2, new KeyNumber(v).Mpint().Length == 0 ? new byte[1] : new KeyNumber(v).Mpint());
 			return Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), i(p.Modulus), i(p.Exponent), i(p.D), i(p.P), i(p.Q), i(p.DP), i(p.DQ), i(p.InverseQ));
 		}
 	}

@@ -1117,8 +1117,8 @@ namespace CloudStorage {
 						if (rsaKey != null)
 						{
 							writer.fG("ssh-rsa");
-							writer.fv(rsaKey.Nu().C());
-							writer.fv(rsaKey.Nd().C());
+							writer.fv(rsaKey.Exponent().Mpint());
+							writer.fv(rsaKey.Modulus().Mpint());
 						}
 					}
 					else if (GetKeyAlgorithm() == 2)
@@ -1127,10 +1127,10 @@ namespace CloudStorage {
 						if (dsaKey != null)
 						{
 							writer.fG("");
-							writer.fv(dsaKey.Ni().NL().C());
-							writer.fv(dsaKey.Ni().Nj().C());
-							writer.fv(dsaKey.Ni().Nh().C());
-							writer.fv(dsaKey.Nf().C());
+							writer.fv(dsaKey.Parameters().P().Mpint());
+							writer.fv(dsaKey.Parameters().Q().Mpint());
+							writer.fv(dsaKey.Parameters().G().Mpint());
+							writer.fv(dsaKey.Y().Mpint());
 						}
 					}
 					else if (GetKeyAlgorithm() == 3)
@@ -1139,13 +1139,13 @@ namespace CloudStorage {
 						if (ecKey != null)
 						{
 							SshKeyBlob ecBlob = new SshKeyBlob();
-							ecBlob.pfw = EcCurveHelper.v(ecKey.wB());
-							ecBlob.u = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().C()), ecBlob.r());
-							ecBlob.D = SshKeyBlob.e(EcCurveHelper.I(ecKey.wN().l()), ecBlob.r());
-							string curveName = EcCurveHelper.r(ecBlob.pfw);
+							ecBlob.CurveId = EcCurveHelper.CurveId(ecKey.CurveOid());
+							ecBlob.X = SshKeyBlob.PadLeft(EcCurveHelper.TrimLeadingZeros(ecKey.Point().X()), ecBlob.CoordinateSize());
+							ecBlob.Y = SshKeyBlob.PadLeft(EcCurveHelper.TrimLeadingZeros(ecKey.Point().Y()), ecBlob.CoordinateSize());
+							string curveName = EcCurveHelper.SshName(ecBlob.CurveId);
 							writer.fG("ecdsa-sha2-" + curveName);
 							writer.fG(curveName);
-							writer.fv(ecBlob.W(false));
+							writer.fv(ecBlob.EncodePoint(false));
 						}
 					}
 					else if (GetKeyAlgorithm() == 4)
@@ -1154,9 +1154,9 @@ namespace CloudStorage {
 						if (edKey != null)
 						{
 							SshKeyBlob edBlob = new SshKeyBlob();
-							edBlob.pfw = edKey.C().x();
-							edBlob.s = edKey.q();
-							if (edBlob.pfw == 3)
+							edBlob.CurveId = edKey.Curve().Id();
+							edBlob.EdKey = edKey.Key();
+							if (edBlob.CurveId == 3)
 							{
 								writer.fG("ssh-ed25519");
 							}
@@ -1164,7 +1164,7 @@ namespace CloudStorage {
 							{
 								writer.fG("ssh-ed448");
 							}
-							writer.fv(edBlob.s);
+							writer.fv(edBlob.EdKey);
 						}
 					}
 				}

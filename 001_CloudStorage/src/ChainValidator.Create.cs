@@ -124,7 +124,7 @@ namespace CloudStorage {
 			if (key == null || !key.Rsa.HasValue) throw new ApiException(202, "An RSA private key is required.");
 			return key.Rsa.Value;
 		}
-		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).C(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
+		private static byte[] Int(byte[] value) { byte[] v = new KeyNumber(value).Mpint(); return Asn1Node.Encode(2, v.Length == 0 ? new byte[1] : v); }
 		/// <summary>The SubjectPublicKeyInfo of a key.</summary>
 		public static byte[] PublicKeyDer(PrivateKeyInfo key) {
 			if (key != null && key.IsEc()) {
@@ -401,7 +401,7 @@ namespace CloudStorage {
 				if (rsa == null) throw new ApiException(292, "SSH export needs an RSA key.");
 				Asn1Node spki = new Asn1Node(new Asn1Node(rsa.Encoded).Child(1).ContentFrom(1));
 				var w = new SshWriter();
-				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Child(1).ContentFrom(0)).C()); w.fv(new KeyNumber(spki.Child(0).ContentFrom(0)).C());
+				w.fG("ssh-rsa"); w.fv(new KeyNumber(spki.Child(1).ContentFrom(0)).Mpint()); w.fv(new KeyNumber(spki.Child(0).ContentFrom(0)).Mpint());
 				return StringUtil2.GetBytes("ssh-rsa " + Convert.ToBase64String(w.K()) + (comment.Length > 0 ? " " + comment : ""));
 			}
 			default: throw new ApiException(292, "Unsupported format: " + format);

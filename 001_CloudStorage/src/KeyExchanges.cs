@@ -158,13 +158,13 @@ namespace CloudStorage {
 			EcPublicKey ec = key as EcPublicKey;
 			EdPublicKey ed = key as EdPublicKey;
 			if (ec != null) {
-				EcCurve curve = EcCurve.ForOid(ec.wB());
+				EcCurve curve = EcCurve.ForOid(ec.CurveOid());
 				w.fco = curve.Group - 23;
-				w.Point = new[] { TlsMath.Num(ec.wN().C()), TlsMath.Num(ec.wN().l()) };
+				w.Point = new[] { TlsMath.Num(ec.Point().X()), TlsMath.Num(ec.Point().Y()) };
 				PrivateKeyInfo priv = certificate.Entry().PrivateKey;
 				if (priv != null && priv.IsEc()) w.Scalar = TlsContext.EcScalar(priv);
 			} else if (ed != null) {
-				w.fco = ed.C().x();
+				w.fco = ed.Curve().Id();
 			} else throw new ApiException(276, "The certificate has no elliptic-curve key.");
 			return w;
 		}

@@ -14,7 +14,7 @@ namespace CloudStorage {
 			Array.Copy(value, i, magnitude, 0, magnitude.Length);
 		}
 		/// <summary>The number in SSH mpint form (a leading zero when the top bit is set).</summary>
-		public byte[] C() {
+		public byte[] Mpint() {
 			if (magnitude.Length > 0 && (magnitude[0] & 0x80) != 0) {
 				byte[] r = new byte[magnitude.Length + 1];
 				Array.Copy(magnitude, 0, r, 1, magnitude.Length);
@@ -67,9 +67,9 @@ namespace CloudStorage {
 		private readonly KeyNumber modulus, exponent;
 		public RsaPublicKey(KeyNumber modulus, KeyNumber exponent) { this.modulus = modulus; this.exponent = exponent; }
 		/// <summary>The public exponent.</summary>
-		public KeyNumber Nu() { return exponent; }
+		public KeyNumber Exponent() { return exponent; }
 		/// <summary>The modulus.</summary>
-		public KeyNumber Nd() { return modulus; }
+		public KeyNumber Modulus() { return modulus; }
 		public override int KeyBits() { byte[] m = modulus.Bytes(); int b = m.Length * 8; for (int v = m[0]; v < 0x80 && b > 0; v <<= 1) b--; return b; }
 		public RSAParameters Parameters() { return new RSAParameters { Modulus = modulus.Bytes(), Exponent = exponent.Bytes() }; }
 		/// <summary>Verifies a PKCS#1 v1.5 signature over data with the named hash.</summary>
@@ -92,26 +92,26 @@ namespace CloudStorage {
 	internal sealed class DsaParameterSet {
 		private readonly KeyNumber p, q, g;
 		public DsaParameterSet(KeyNumber p, KeyNumber q, KeyNumber g) { this.p = p; this.q = q; this.g = g; }
-		public KeyNumber NL() { return p; }
-		public KeyNumber Nj() { return q; }
-		public KeyNumber Nh() { return g; }
+		public KeyNumber P() { return p; }
+		public KeyNumber Q() { return q; }
+		public KeyNumber G() { return g; }
 	}
 
 	internal sealed class DsaPublicKey : PublicKeyInfo {
 		private readonly DsaParameterSet parameters;
 		private readonly KeyNumber y;
 		public DsaPublicKey(DsaParameterSet parameters, KeyNumber y) { this.parameters = parameters; this.y = y; }
-		public DsaParameterSet Ni() { return parameters; }
-		public KeyNumber Nf() { return y; }
-		public override int KeyBits() { return parameters.NL().Bytes().Length * 8; }
+		public DsaParameterSet Parameters() { return parameters; }
+		public KeyNumber Y() { return y; }
+		public override int KeyBits() { return parameters.P().Bytes().Length * 8; }
 	}
 
 	/// <summary>A point of an elliptic curve: x (C) and y (l).</summary>
 	internal sealed class EcPoint {
 		private readonly byte[] x, y;
 		public EcPoint(byte[] x, byte[] y) { this.x = x; this.y = y; }
-		public byte[] C() { return x; }
-		public byte[] l() { return y; }
+		public byte[] X() { return x; }
+		public byte[] Y() { return y; }
 	}
 
 	internal sealed class EcPublicKey : PublicKeyInfo {
@@ -126,30 +126,30 @@ namespace CloudStorage {
 			point = new EcPoint(x, y);
 		}
 		/// <summary>The curve's OID.</summary>
-		public string wB() { return curve; }
-		public EcPoint wN() { return point; }
-		public override int KeyBits() { return EcCurveHelper.Size(EcCurveHelper.v(curve)) * 8; }
+		public string CurveOid() { return curve; }
+		public EcPoint Point() { return point; }
+		public override int KeyBits() { return EcCurveHelper.Size(EcCurveHelper.CurveId(curve)) * 8; }
 	}
 
 	/// <summary>An EdDSA curve: x() is its id (3 Ed25519, 4 Ed448).</summary>
 	internal sealed class EdCurve {
 		private readonly int id;
 		public EdCurve(int id) { this.id = id; }
-		public int x() { return id; }
+		public int Id() { return id; }
 	}
 
 	internal sealed class EdPublicKey : PublicKeyInfo {
 		private readonly EdCurve curve;
 		private readonly byte[] key;
 		public EdPublicKey(int curveId, byte[] key) { curve = new EdCurve(curveId); this.key = key; }
-		public EdCurve C() { return curve; }
-		public byte[] q() { return key; }
-		public override int KeyBits() { return curve.x() == 3 ? 256 : 456; }
+		public EdCurve Curve() { return curve; }
+		public byte[] Key() { return key; }
+		public override int KeyBits() { return curve.Id() == 3 ? 256 : 456; }
 	}
 
 	/// <summary>The named elliptic curves: ids 1 P-256, 2 P-384, 3 P-521.</summary>
 	internal static class EcCurveHelper {
-		public static int v(string oid) {
+		public static int CurveId(string oid) {
 			switch (oid) {
 			case "1.2.840.10045.3.1.7": return 1;
 			case "1.3.132.0.34": return 2;
@@ -158,29 +158,29 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>The SSH name of a curve.</summary>
-		public static string r(int id) { return id == 1 ? "nistp256" : id == 2 ? "nistp384" : "nistp521"; }
+		public static string SshName(int id) { return id == 1 ? "nistp256" : id == 2 ? "nistp384" : "nistp521"; }
 		public static int Size(int id) { return id == 1 ? 32 : id == 2 ? 48 : 66; }
 		/// <summary>A coordinate without its leading zeros.</summary>
-		public static byte[] I(byte[] value) { return new KeyNumber(value).Bytes(); }
+		public static byte[] TrimLeadingZeros(byte[] value) { return new KeyNumber(value).Bytes(); }
 	}
 
 	/// <summary>An SSH public key blob: curve (pfw), EC point (u, D) or EdDSA key (s).</summary>
 	internal sealed class SshKeyBlob {
-		public int pfw;
-		public byte[] u, D, s;
+		public int CurveId;
+		public byte[] X, Y, EdKey;
 		/// <summary>The coordinate size of the curve.</summary>
-		public int r() { return EcCurveHelper.Size(pfw); }
+		public int CoordinateSize() { return EcCurveHelper.Size(CurveId); }
 		/// <summary>A value left-padded with zeros to size bytes.</summary>
-		public static byte[] e(byte[] value, int size) {
+		public static byte[] PadLeft(byte[] value, int size) {
 			if (value.Length >= size) return value;
 			byte[] r = new byte[size];
 			Array.Copy(value, 0, r, size - value.Length, value.Length);
 			return r;
 		}
 		/// <summary>The EC point, uncompressed (or compressed when asked).</summary>
-		public byte[] W(bool compressed) {
-			if (compressed) return Asn1Node.Concat(new byte[] { (byte)(2 + (D[D.Length - 1] & 1)) }, u);
-			return Asn1Node.Concat(new byte[] { 4 }, u, D);
+		public byte[] EncodePoint(bool compressed) {
+			if (compressed) return Asn1Node.Concat(new byte[] { (byte)(2 + (Y[Y.Length - 1] & 1)) }, X);
+			return Asn1Node.Concat(new byte[] { 4 }, X, Y);
 		}
 	}
 

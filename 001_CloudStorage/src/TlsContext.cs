@@ -231,7 +231,7 @@ namespace CloudStorage {
 			if (key.Rsa.HasValue) return pss ? RsaMath.SignPss(key.Rsa.Value, data, hash) : RsaMath.SignPkcs1(key.Rsa.Value, data, hash);
 			if (key.IsEc()) {
 				EcPublicKey pub = (EcPublicKey)iip.Entry().PublicKey();
-				return EcCurve.ForOid(pub.wB()).Sign(data, EcScalar(key));
+				return EcCurve.ForOid(pub.CurveOid()).Sign(data, EcScalar(key));
 			}
 			throw new ApiException(271, "Unsupported private key algorithm for signing.");
 		}
@@ -241,8 +241,8 @@ namespace CloudStorage {
 			if (rsa != null) return pss ? RsaMath.VerifyPss(rsa.Parameters(), hash, hashName, signature) : RsaMath.VerifyPkcs1(rsa.Parameters(), hash, hashName, signature);
 			EcPublicKey ec = key as EcPublicKey;
 			if (ec != null) {
-				EcCurve curve = EcCurve.ForOid(ec.wB());
-				return curve.Verify(hash, signature, new[] { TlsMath.Num(ec.wN().C()), TlsMath.Num(ec.wN().l()) });
+				EcCurve curve = EcCurve.ForOid(ec.CurveOid());
+				return curve.Verify(hash, signature, new[] { TlsMath.Num(ec.Point().X()), TlsMath.Num(ec.Point().Y()) });
 			}
 			throw new ApiException(276, "Unsupported public key algorithm in the peer's certificate.");
 		}

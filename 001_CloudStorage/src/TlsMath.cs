@@ -178,7 +178,7 @@ namespace CloudStorage {
 				if (r.IsZero) continue;
 				BigInteger s = TlsMath.Mod(TlsMath.Inverse(k, N) * (e + r * d), N);
 				if (s.IsZero) continue;
-				return Asn1Node.Sequence(Asn1Node.Encode(2, new KeyNumber(TlsMath.Bytes(r, 0)).C()), Asn1Node.Encode(2, new KeyNumber(TlsMath.Bytes(s, 0)).C()));
+				return Asn1Node.Sequence(Asn1Node.Encode(2, new KeyNumber(TlsMath.Bytes(r, 0)).Mpint()), Asn1Node.Encode(2, new KeyNumber(TlsMath.Bytes(s, 0)).Mpint()));
 			}
 		}
 	}
