@@ -905,59 +905,59 @@ internal sealed class CertificateManager: CharsetHolder {
 			for (int i = 0; i < certExtensions.C(); i++) {
 				CustomExtension extension = (CustomExtension)certExtensions[i];
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU(extension.Oid());
-				entry.cj(extension.Value());
+				entry.OpenEntry();
+				entry.WriteOid(extension.Oid());
+				entry.WriteOctetString(extension.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (!StringUtil2.IsNullOrEmpty(requestSubjectAltNames)) {
 				CertificateExtension altNames = ChainValidator.SubjectAltNameExtension(requestSubjectAltNames);
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.17");
-				entry.cj(altNames.Value());
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.17");
+				entry.WriteOctetString(altNames.Value());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (requestUsageFlags > 0) {
 				DerEncoder writer = new DerEncoder();
 				writer.Flags = StringUtil2.C(requestUsageFlags, 2);
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.15");
-				entry.cj(writer.Encode());
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.15");
+				entry.WriteOctetString(writer.Encode());
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (!StringUtil2.IsNullOrEmpty(requestExtendedKeyUsage)) {
 				ExtensionBuilder entry = new ExtensionBuilder();
-				entry.eC();
-				entry.cU("2.5.29.37");
-				entry.cj(ChainValidator.EncodeExtendedKeyUsage(requestExtendedKeyUsage));
+				entry.OpenEntry();
+				entry.WriteOid("2.5.29.37");
+				entry.WriteOctetString(ChainValidator.EncodeExtendedKeyUsage(requestExtendedKeyUsage));
 				if (extensions == null) {
 					extensions = new ExtensionBuilder();
-					extensions.eC();
+					extensions.OpenEntry();
 				}
-				extensions.cM(entry);
+				extensions.WriteBuilder(entry);
 			}
 
 			if (extensions != null) {
 				CsrRequestAttribute attribute = new CsrRequestAttribute();
 				CsrAttributeSet attributeSet = new CsrAttributeSet();
-				attributeSet.SetValue(extensions.eL());
+				attributeSet.SetValue(extensions.ToArray());
 				attribute.Type.Oid = "1.2.840.113549.1.9.14";
 				attribute.Values.Add(attributeSet);
 				attributes.Add(attribute);

@@ -22,45 +22,45 @@ namespace CloudStorage {
 		private MemoryStream Current() { return open.Count > 0 ? open.Peek().Value : output; }
 		private void Write(byte[] encoded) { Current().Write(encoded, 0, encoded.Length); }
 		/// <summary>Opens an element with the tag (0x60, 0xA0, ...).</summary>
-		public void cI(int tag) { open.Push(new KeyValuePair<int, MemoryStream>(tag, new MemoryStream())); }
+		public void Open(int tag) { open.Push(new KeyValuePair<int, MemoryStream>(tag, new MemoryStream())); }
 		/// <summary>Opens a SEQUENCE.</summary>
-		public void eJ() { cI(0x30); }
+		public void OpenSequence() { Open(0x30); }
 		/// <summary>Opens the SEQUENCE of an entry.</summary>
-		public void eC() { cI(0x30); }
+		public void OpenEntry() { Open(0x30); }
 		/// <summary>Closes the innermost open element.</summary>
-		public void eB() {
+		public void Close() {
 			if (open.Count == 0) throw new ApiException(280, "No open ASN.1 element to close.");
 			KeyValuePair<int, MemoryStream> element = open.Pop();
 			Write(Asn1Node.Encode(element.Key, element.Value.ToArray()));
 		}
 		/// <summary>Closes the innermost SEQUENCE.</summary>
-		public void eU() { eB(); }
+		public void CloseSequence() { Close(); }
 		/// <summary>Writes an OBJECT IDENTIFIER.</summary>
-		public void cU(string oid) { Write(Asn1Node.Oid(oid)); }
+		public void WriteOid(string oid) { Write(Asn1Node.Oid(oid)); }
 		/// <summary>Writes an OCTET STRING.</summary>
-		public void cj(byte[] value) { Write(Asn1Node.Encode(4, value ?? Constants.j)); }
+		public void WriteOctetString(byte[] value) { Write(Asn1Node.Encode(4, value ?? Constants.j)); }
 		/// <summary>Writes the elements of another builder.</summary>
-		public void cM(ExtensionBuilder other) { Write(other.eL()); }
+		public void WriteBuilder(ExtensionBuilder other) { Write(other.ToArray()); }
 		/// <summary>Closes the elements still open and gives the encoding.</summary>
-		public byte[] eL() {
-			while (open.Count > 0) eB();
+		public byte[] ToArray() {
+			while (open.Count > 0) Close();
 			return output.ToArray();
 		}
 
 		// ---- reading ----
 		private Asn1Node Node() {
-			if (node == null) er();
+			if (node == null) Parse();
 			return node;
 		}
 		/// <summary>Parses the encoding given to the ctor.</summary>
-		public void er() { node = new Asn1Node(data); }
+		public void Parse() { node = new Asn1Node(data); }
 		/// <summary>The child element at index.</summary>
-		public ExtensionBuilder ct(int index) { return new ExtensionBuilder(Node().Child(index)); }
+		public ExtensionBuilder Child(int index) { return new ExtensionBuilder(Node().Child(index)); }
 		/// <summary>The value of an INTEGER or ENUMERATED element.</summary>
-		public int S() { return (int)Node().Int(); }
+		public int IntValue() { return (int)Node().Int(); }
 		/// <summary>The whole encoding of the element (tag, length and content).</summary>
-		public byte[] C() { return Node().Der; }
+		public byte[] Encoded() { return Node().Der; }
 		/// <summary>A reader over the element's content (the DER wrapped in an OCTET STRING); er parses it.</summary>
-		public ExtensionBuilder U() { return new ExtensionBuilder(Node().ContentFrom(0)); }
+		public ExtensionBuilder ContentReader() { return new ExtensionBuilder(Node().ContentFrom(0)); }
 	}
 }

@@ -960,14 +960,14 @@ namespace CloudStorage
 		private byte[] ParseSpnegoResponse(byte[] token)
 		{
 			ExtensionBuilder reader = new ExtensionBuilder(token);
-			reader.er();
+			reader.Parse();
 			// The first field must be 0, otherwise 202 is thrown. The nested token under index 2
 			// is then decoded again.
-			if (reader.ct(0).ct(0).ct(0).S() != 0)
+			if (reader.Child(0).Child(0).Child(0).IntValue() != 0)
 				throw new ApiException(202, "The target dosen't accept the preferred security mechanism.");
-			ExtensionBuilder inner = reader.ct(0).ct(2).ct(0).U();
-			inner.er();
-			return inner.ct(2).C();
+			ExtensionBuilder inner = reader.Child(0).Child(2).Child(0).ContentReader();
+			inner.Parse();
+			return inner.Child(2).Encoded();
 		}
 
 		private byte[] BuildSpnegoToken(byte[] token)
@@ -976,23 +976,23 @@ namespace CloudStorage
 			// carries token as the mechToken. 96 is the 0x60 GSS-API application tag; 160 and 162
 			// are context tags [0] and [2]. The calls must keep this nesting order.
 			ExtensionBuilder writer = new ExtensionBuilder();
-			writer.cI(96);
-			writer.cU("1.3.6.1.5.5.2");
-			writer.cI(160);
-			writer.eJ();
-			writer.cI(160);
-			writer.eJ();
-			writer.cU("1.2.840.113554.1.2.2");
-			writer.eU();
-			writer.eB();
-			writer.cI(162);
-			writer.cj(token);
-			writer.eB();
-			writer.eU();
-			writer.eB();
-			writer.eB();
+			writer.Open(96);
+			writer.WriteOid("1.3.6.1.5.5.2");
+			writer.Open(160);
+			writer.OpenSequence();
+			writer.Open(160);
+			writer.OpenSequence();
+			writer.WriteOid("1.2.840.113554.1.2.2");
+			writer.CloseSequence();
+			writer.Close();
+			writer.Open(162);
+			writer.WriteOctetString(token);
+			writer.Close();
+			writer.CloseSequence();
+			writer.Close();
+			writer.Close();
 
-			return writer.eL();
+			return writer.ToArray();
 		}
 
 		public void LogInfo(string message)

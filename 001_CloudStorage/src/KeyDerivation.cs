@@ -12,12 +12,12 @@ namespace CloudStorage {
 		private byte[] salt = new byte[0];
 
 		/// <summary>The password (raw chars, one byte each).</summary>
-		public void p(string value) { password = TextFormat.RawBytes(value ?? ""); }
+		public void SetPassword(string value) { password = TextFormat.RawBytes(value ?? ""); }
 		/// <summary>An 8-byte salt (none by default).</summary>
-		public void p(byte[] value) { salt = value ?? new byte[0]; }
+		public void SetSalt(byte[] value) { salt = value ?? new byte[0]; }
 
 		/// <summary>Fills key and iv; count is the number of MD5 rounds per block, salted adds the salt.</summary>
-		public void J(int count, byte[] key, byte[] iv, bool salted) {
+		public void Derive(int count, byte[] key, byte[] iv, bool salted) {
 			int needed = key.Length + iv.Length;
 			byte[] output = new byte[needed];
 			byte[] previous = new byte[0];

@@ -725,8 +725,8 @@ namespace CloudStorage {
           byte[] ivBytes = new byte[ivLength];
           if (EncryptionKdf == 0) {
             KeyDerivation derivation = new KeyDerivation();
-            derivation.p(EncryptionPasswordBuffer.GetText());
-            derivation.J(10, keyBytes, ivBytes, false);
+            derivation.SetPassword(EncryptionPasswordBuffer.GetText());
+            derivation.Derive(10, keyBytes, ivBytes, false);
           }
           else if (EncryptionKdf == 1) {
             byte[] salt = TransferCrypto.ComputeHash("sha256", EncryptionPasswordBuffer.GetText());
