@@ -158,13 +158,13 @@ namespace CloudStorage
 
         public static async System.Threading.Tasks.Task<uint> VerifyChainAsync(CertificateHandle Certificate, ObjectList2 Chain, string Host, string Usage, int Flags, string ExpectedHost, string AllowedAlgorithms, string[] Messages, string[] Errors, int Options, bool IsStrict)
         {
-            uint retval = HostNameMatcher.iie;
+            uint retval = HostNameMatcher.ChainOk;
             Errors[0] = "OK";
 
             if ((Flags & 1) == 0 && Certificate.ValidityStatus() != 0)
             {
                 Errors[0] = "A required certificate is not within its validity period.";
-                retval = HostNameMatcher.iif;
+                retval = HostNameMatcher.ChainExpired;
             }
 
             string strChain = "";
@@ -188,7 +188,7 @@ namespace CloudStorage
                     certIssuer = new CertificateHandle(9, strChain, "", Certificate.SubjectName());
                 }
 
-                if (retval == HostNameMatcher.iie)
+                if (retval == HostNameMatcher.ChainOk)
                 {
                     if (!StringUtil2.IsNullOrEmpty(Host))
                     {
@@ -206,7 +206,7 @@ namespace CloudStorage
                     }
                     if (verifier.Verify(certIssuer, Usage, Flags) != 0)
                     {
-                        retval = HostNameMatcher.Q;
+                        retval = HostNameMatcher.ChainUntrustedRoot;
                         Errors[0] = "A certification chain processed correctly but terminated in a root certificate not trusted by the trust provider.";
                     }
 
@@ -261,9 +261,9 @@ namespace CloudStorage
                 retval = 275u;
             }
 
-            if (retval == HostNameMatcher.iie)
+            if (retval == HostNameMatcher.ChainOk)
             {
-                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.v(Certificate.SubjectName(), ExpectedHost) && !HostNameMatcher.I(Certificate.SubjectAltNames(), ExpectedHost))
+                if (!StringUtil2.IsNullOrEmpty(ExpectedHost) && !HostNameMatcher.MatchesCommonName(Certificate.SubjectName(), ExpectedHost) && !HostNameMatcher.MatchesAltName(Certificate.SubjectAltNames(), ExpectedHost))
                 {
                     retval = 275u;
                     Errors[0] = "Server name does not match server certificate";

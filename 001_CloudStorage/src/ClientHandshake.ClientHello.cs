@@ -108,14 +108,14 @@ namespace CloudStorage {
 						for (int GroupLoopIndex = 0; GroupLoopIndex < SupportedGroups.Count; GroupLoopIndex++) {
 							int ClientGroup = (int)SupportedGroups[GroupLoopIndex];
 							for (int ConfiguredGroupIndex = 0; ConfiguredGroupIndex < ConfiguredGroupNames.Length; ConfiguredGroupIndex++) {
-								int ConfiguredGroupCode = HostNameMatcher.a(ConfiguredGroupNames[ConfiguredGroupIndex]);
+								int ConfiguredGroupCode = HostNameMatcher.GroupCode(ConfiguredGroupNames[ConfiguredGroupIndex]);
 								if (ConfiguredGroupCode == ClientGroup) {
 									MatchedGroups.Add(ClientGroup);
 									break;
 								}
 							}
 							for (int CipherLoopIndex = 0; CipherLoopIndex < ConfiguredCipherNames.Length; CipherLoopIndex++) {
-								int ConfiguredCode = HostNameMatcher.a(ConfiguredCipherNames[CipherLoopIndex]);
+								int ConfiguredCode = HostNameMatcher.GroupCode(ConfiguredCipherNames[CipherLoopIndex]);
 								if (ConfiguredCode == ClientGroup) {
 									MatchedPeerGroups.Add(ClientGroup);
 									break;
@@ -175,7 +175,7 @@ namespace CloudStorage {
 				}
 			}
 			for (int SignatureIndex = 0; SignatureIndex < SignatureAlgorithms.Count; SignatureIndex++) {
-				string SignatureName = HostNameMatcher.q((int)SignatureAlgorithms[SignatureIndex]);
+				string SignatureName = HostNameMatcher.SchemeName((int)SignatureAlgorithms[SignatureIndex]);
 				// HostNameMatcher.q returns the bare number when it has no name for a scheme.
 				// Those schemes are skipped.
 				if (!SignatureName.Equals((int)SignatureAlgorithms[SignatureIndex] + "")) {
@@ -231,8 +231,8 @@ namespace CloudStorage {
 					}
 				}
 				if (bvj) {
-					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.q(bun.iiu));
-					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(bun.Q));
+					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.SchemeName(bun.iiu));
+					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(bun.Q));
 				}
 				ServerSignatureList = null;
 			}
@@ -265,9 +265,9 @@ namespace CloudStorage {
 			if (U() && !CryptoUtils.a(SelectedId) && !bvp) {
 				byte[] CipherKeyMaterial = null;
 				if (SelectedId == 771) {
-					CipherKeyMaterial = HostNameMatcher.Z;
+					CipherKeyMaterial = HostNameMatcher.DowngradeToTls12;
 				} else if (SelectedId == 770) {
-					CipherKeyMaterial = HostNameMatcher.ol;
+					CipherKeyMaterial = HostNameMatcher.DowngradeToTls11;
 				}
 				if (CipherKeyMaterial != null) {
 					// The marker is right-aligned. For example, with a 32-byte iim and an 8-byte
@@ -297,7 +297,7 @@ namespace CloudStorage {
 					if (SelectedKeyShare != null)
 						break;
 				}
-				ReportSslStatus("Selected Group: " + HostNameMatcher.l(SelectedGroup));
+				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(SelectedGroup));
 				if (SelectedKeyShare == null) {
 					// If no share matches but a common group exists, a single retry is allowed.
 					// bun.iiw records that a retry was already sent, so a second miss ends in an
@@ -352,7 +352,7 @@ namespace CloudStorage {
 				else {
 					ServerGroup = (int)MatchedPeerGroups[0];
 				}
-				ReportSslStatus("Selected Group: " + HostNameMatcher.l(ServerGroup));
+				ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(ServerGroup));
 				HandshakeHashContext ServerKeyExchange = HandshakeHashContext.W();
 				((EcdhKeyExchange)ServerKeyExchange).C(ServerGroup, false);
 				bun.j = ServerKeyExchange;
@@ -380,7 +380,7 @@ namespace CloudStorage {
 			ByteReader Request = null;
 			Request = ja(2);
 			Request.WriteUInt16(771);
-			Request.Write(HostNameMatcher.oo);
+			Request.Write(HostNameMatcher.HelloRetryRequestRandom);
 			Request.WriteUInt8(Handshake.J.Length);
 			Request.Write(Handshake.J);
 			Request.WriteUInt16(GroupCode);

@@ -415,7 +415,7 @@ namespace CloudStorage
                 Engine.cQ("ServerRandom", Engine.bun.iim);
                 // A server random equal to this marker turns the message into a retry request; a
                 // second one in the same session is refused.
-                if (StringUtil2.mg(Engine.bun.iim, HostNameMatcher.oo))
+                if (StringUtil2.mg(Engine.bun.iim, HostNameMatcher.HelloRetryRequestRandom))
                 {
                     if (Engine.bun.iiw)
                     {
@@ -509,7 +509,7 @@ namespace CloudStorage
                                         GroupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
                                         for (GroupNameIndex = 0; GroupNameIndex < GroupNames.Length; GroupNameIndex++)
                                         {
-                                            if (GroupIdValue == HostNameMatcher.a(GroupNames[GroupNameIndex]))
+                                            if (GroupIdValue == HostNameMatcher.GroupCode(GroupNames[GroupNameIndex]))
                                             {
                                                 GroupMatched = true;
                                                 break;
@@ -531,7 +531,7 @@ namespace CloudStorage
                                             await Engine.c(47, "The server sent more than one server_share entry.");
                                         }
                                         GroupId = Input.ReadInt16();
-                                        Engine.ReportSslStatus("Selected Group: " + HostNameMatcher.l(GroupId));
+                                        Engine.ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(GroupId));
                                         KeyLength = Input.ReadInt16();
                                         KeyExchangeKey = Input.ReadBytes(KeyLength);
                                         Engine.cQ("group_key", KeyExchangeKey);
@@ -616,12 +616,12 @@ namespace CloudStorage
                     DowngradeMessage = "";
                     if (Version == 771)
                     {
-                        DowngradeMarker = HostNameMatcher.Z;
+                        DowngradeMarker = HostNameMatcher.DowngradeToTls12;
                         DowngradeMessage = "tls 1.2 downgrade attack detected.";
                     }
                     else
                     {
-                        DowngradeMarker = HostNameMatcher.ol;
+                        DowngradeMarker = HostNameMatcher.DowngradeToTls11;
                         DowngradeMessage = "tls 1.1 downgrade attack detected.";
                     }
                     if (DowngradeMarker != null)

@@ -27,7 +27,7 @@ namespace CloudStorage {
             byte[] derivedSecret = earlySecret;
             // Derived from the early secret with the hash of the empty input, before being
             // combined with sharedSecret. The same step on handshakeSecret yields masterDerived.
-            derivedSecret = CipherSuiteNames.e(suite.fj(), earlySecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            derivedSecret = CipherSuiteNames.e(suite.fj(), earlySecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             LogHexDump("preHandshakeSecret", derivedSecret);
             byte[] handshakeSecret = CipherSuiteNames.l(suite.fj(), derivedSecret, sharedSecret);
             LogHexDump("Tls13_HandshakeSecret", handshakeSecret);
@@ -36,31 +36,31 @@ namespace CloudStorage {
             // appended before this point, or both handshake traffic secrets change.
             byte[] transcriptHash = SecurityContext.q(HandshakeMessages.ToArray());
             LogHexDump("h2", transcriptHash);
-            ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.k, transcriptHash, HostNameMatcher.iii);
+            ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ClientHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ClientHandshakeTrafficSecret);
             LogHexDump("Tls13_ClientHandshakeTrafficSecret", ClientHandshakeTrafficSecret);
-            ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.j, transcriptHash, HostNameMatcher.iii);
+            ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
             if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
             // Key length comes from p() and IV length from x(), both with an empty context.
-            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeKey", clientKey);
-            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeIV", clientIv);
-            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.iii);
+            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeKey", serverKey);
-            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.iii);
+            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeIV", serverIv);
-            byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.m, emptyHash, HostNameMatcher.iii);
+            byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             // Extracting with the zero block gives the master secret.
             SecurityContext.iil = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
             LogHexDump("MasterSecret", SecurityContext.iil);
             SecurityContext.U(clientKey, clientIv);
             SecurityContext.b(serverKey, serverIv);
             // Finished keys have hash length and use the same empty context as the keys and IVs.
-            byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("client_finished_key", clientFinishedKey);
-            byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.d, CharsetHolder.awa, suite.T(), HostNameMatcher.iii);
+            byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("server_finished_key", serverFinishedKey);
             SecurityContext.T(clientFinishedKey, serverFinishedKey);
             SecurityContext.l(clientIv, serverIv);
@@ -283,7 +283,7 @@ namespace CloudStorage {
                 KeyShareGroupIds.Clear();
                 for (int index = 0; index < groupNames.Length; index++) {
                     string groupName = groupNames[index];
-                    int groupId = HostNameMatcher.a(groupName);
+                    int groupId = HostNameMatcher.GroupCode(groupName);
                     KeyShareGroupIds.Add(groupId);
                     groups.WriteUInt16(groupId);
                     bool sendShare = PreferredKeyGroups.Contains(groupName);
@@ -347,7 +347,7 @@ namespace CloudStorage {
                 ByteReader schemes = new ByteReader();
                 string[] schemeNames = StringUtil2.J(SignatureAlgorithms, ",", true, false);
                 for (int index = 0; index < schemeNames.Length; index++) {
-                    schemes.WriteUInt16(HostNameMatcher.D(schemeNames[index]));
+                    schemes.WriteUInt16(HostNameMatcher.SchemeCode(schemeNames[index]));
                 }
                 this.WriteExtension(extensions, 13, schemes.ToArray(), 2);
             }
@@ -357,7 +357,7 @@ namespace CloudStorage {
                     ByteReader curves = new ByteReader();
                     string[] curveNames = StringUtil2.J(SupportedGroups, ",", true, false);
                     for (int index = 0; index < curveNames.Length; index++) {
-                        int curveId = HostNameMatcher.a(curveNames[index]);
+                        int curveId = HostNameMatcher.GroupCode(curveNames[index]);
                         curves.WriteUInt16(curveId);
                     }
                     this.WriteExtension(extensions, 10, curves.ToArray(), 2);
@@ -470,7 +470,7 @@ namespace CloudStorage {
             data.Write(masterSecret);
             byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.ihl));
             byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.ihm));
-            return HostNameMatcher.C(md5Hash, sha1Hash);
+            return HostNameMatcher.Concat(md5Hash, sha1Hash);
         }
 
         private void SetMasterSecret(byte[] preMasterSecret) {
@@ -484,12 +484,12 @@ namespace CloudStorage {
         }
 
         private byte[] ComputeExtendedMasterSecret(byte[] preMasterSecret) {
-            byte[] label = HostNameMatcher.o;
+            byte[] label = HostNameMatcher.MasterSecretLabel;
             byte[] clientRandom = SecurityContext.C;
             LogHexDump("client-random", clientRandom);
             byte[] serverRandom = SecurityContext.iim;
             LogHexDump("server-random", serverRandom);
-            byte[] seed = HostNameMatcher.K(label, clientRandom, serverRandom);
+            byte[] seed = HostNameMatcher.Concat(label, clientRandom, serverRandom);
             return SecurityContext.AA(preMasterSecret, seed, 48);
         }
 
@@ -498,7 +498,7 @@ namespace CloudStorage {
             LogHexDump("client-random", clientRandom);
             byte[] serverRandom = SecurityContext.iim;
             LogHexDump("server-random", serverRandom);
-            byte[] seed = HostNameMatcher.C(clientRandom, serverRandom);
+            byte[] seed = HostNameMatcher.Concat(clientRandom, serverRandom);
             return SecurityContext.AA(preMasterSecret, seed, 48);
         }
 
@@ -559,8 +559,8 @@ namespace CloudStorage {
             CipherSuiteNames suite = context.iir.J;
             // The key-block seed puts the server random first, the reverse of the master-secret
             // seed.
-            byte[] label = context.uQ() ? CharsetHolder.awa : HostNameMatcher.P;
-            byte[] seed = HostNameMatcher.C(context.iim, context.C);
+            byte[] label = context.uQ() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
+            byte[] seed = HostNameMatcher.Concat(context.iim, context.C);
             if (suite.fE()) {
                 // Two keys plus two 4-byte IVs, so 16-byte keys give a 40-byte block. No MAC keys
                 // are taken, and the IV passed with each key is empty.
@@ -590,10 +590,10 @@ namespace CloudStorage {
                 // When fx() holds, final keys of length Y() are re-derived with the client random
                 // first. The IVs then come from a separate 2*x() block, not from the key block.
                 if (suite.fx()) {
-                    seed = HostNameMatcher.C(context.C, context.iim);
-                    clientKey = context.S(clientKey, HostNameMatcher.y, seed, suite.Y());
-                    serverKey = context.S(serverKey, HostNameMatcher.e, seed, suite.Y());
-                    reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.G, seed, 2 * suite.x()));
+                    seed = HostNameMatcher.Concat(context.C, context.iim);
+                    clientKey = context.S(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.Y());
+                    serverKey = context.S(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.Y());
+                    reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.x()));
                 }
                 byte[] clientIv = reader.ReadBytes(suite.x());
                 byte[] serverIv = reader.ReadBytes(suite.x());

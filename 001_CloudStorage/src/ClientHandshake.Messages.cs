@@ -107,7 +107,7 @@ namespace CloudStorage
       for (int nameIndex = 0; nameIndex < groupNames.Length; nameIndex++)
       {
         string groupName = groupNames[nameIndex];
-        int namedGroupId = HostNameMatcher.a(groupName);
+        int namedGroupId = HostNameMatcher.GroupCode(groupName);
         if (namedGroupId == groupId)
         {
           groupFound = true;

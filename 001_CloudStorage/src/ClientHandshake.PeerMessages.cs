@@ -108,7 +108,7 @@ namespace CloudStorage
                 else
                     sigAlgName = IT(sigScheme);
                 if (bvj)
-                    LogMessage("CertificateVerify SignatureScheme:" + HostNameMatcher.q(sigScheme));
+                    LogMessage("CertificateVerify SignatureScheme:" + HostNameMatcher.SchemeName(sigScheme));
             }
             byte[] signature = reader.ReadBytes(reader.ReadInt16());
             cQ("signature", signature);
@@ -138,7 +138,7 @@ namespace CloudStorage
                 {
                     // With uE the scheme stored above names the algorithm and replaces any
                     // sigAlgName chosen from the fallback.
-                    sigAlgName = HostNameMatcher.v(bun.iiu);
+                    sigAlgName = HostNameMatcher.SchemeHash(bun.iiu);
                     toVerify = bun.r(handshakeData, false);
                 }
                 else
@@ -258,7 +258,7 @@ namespace CloudStorage
                         await c(109, "No matching signature scheme.");
                     }
                     if (bvj)
-                        LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.q(selectedScheme));
+                        LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(selectedScheme));
                     bun.Q = selectedScheme;
                 }
                 else
@@ -299,7 +299,7 @@ namespace CloudStorage
             if (curveType == 3)
             {
                 int namedCurve = reader.ReadInt16() & 65535;
-                ReportSslStatus("Selected Group: " + HostNameMatcher.l(namedCurve));
+                ReportSslStatus("Selected Group: " + HostNameMatcher.GroupName(namedCurve));
                 byte[] pointBytes = reader.ReadBytes(reader.ReadUInt8() & 255);
                 EcdhKeyExchange ecParams = (EcdhKeyExchange)(object)group;
                 ecParams.C(namedCurve, false);

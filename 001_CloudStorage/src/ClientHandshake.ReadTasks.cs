@@ -24,7 +24,7 @@ namespace CloudStorage {
 			int limit = this.bum != null ? this.bum.iij : (this.bun != null ? this.bun.iij : this.CO());
 			int index = 0;
 			if (this.bvb != null) {
-				byte[] bytes = HostNameMatcher.C(this.bvb, fragment.CopyFrom(5));
+				byte[] bytes = HostNameMatcher.Concat(this.bvb, fragment.CopyFrom(5));
 				fragment = new ByteReader(bytes);
 				type = 22;
 				index = bytes.Length;
@@ -294,7 +294,7 @@ namespace CloudStorage {
 		async System.Threading.Tasks.Task AlertHandlingStateMachine(ByteReader input) {
 			byte level = input.ReadUInt8();
 			byte description = input.ReadUInt8();
-			string alertName = HostNameMatcher.l((int)description, this.bvp);
+			string alertName = HostNameMatcher.AlertName((int)description, this.bvp);
 			if (this.bvp && description == 1) {
 				this.jT(input);
 			}

@@ -41,7 +41,7 @@ namespace CloudStorage {
 			input.Write(data, offset, length);
 			string hashName = suite.fI();
 			byte[] innerHash = ComputeHashBytes(hashName, input.ToArray());
-			byte[] outerInput = HostNameMatcher.K(secret, suite.fv(), innerHash);
+			byte[] outerInput = HostNameMatcher.Concat(secret, suite.fv(), innerHash);
 			return (ComputeHashBytes(hashName, outerInput));
 		}
 
@@ -51,7 +51,7 @@ namespace CloudStorage {
 		}
 
 		private byte[] ComputeVerifyData(byte[] handshakeHash, string hashName) {
-			byte[] result = HostNameMatcher.K(SecurityContext.C, SecurityContext.iim, handshakeHash);
+			byte[] result = HostNameMatcher.Concat(SecurityContext.C, SecurityContext.iim, handshakeHash);
 			result = CreateHashAlgorithm(hashName).ComputeHash(result);
 			return (SecurityContext.o(result));
 		}

@@ -180,7 +180,7 @@ namespace CloudStorage {
 						for (; Index < AlgorithmNames.Length; Index++) {
 							// Each name maps to a two-byte code. The lengths above assume exactly
 							// two bytes per name.
-							ListMessage.WriteUInt16(HostNameMatcher.D(AlgorithmNames[Index]));
+							ListMessage.WriteUInt16(HostNameMatcher.SchemeCode(AlgorithmNames[Index]));
 						}
 						// The extension block gets its own two-byte length, written before the
 						// block itself.

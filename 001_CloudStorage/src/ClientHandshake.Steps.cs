@@ -183,7 +183,7 @@ namespace CloudStorage
             string keyExchangeName = "";
             if (bvp)
             {
-                keyExchangeName = HostNameMatcher.l(bum.j.v());
+                keyExchangeName = HostNameMatcher.GroupName(bum.j.v());
             }
             else
             {
@@ -192,8 +192,8 @@ namespace CloudStorage
             summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.VA().ToString();
             if (bvp)
             {
-                summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.q(bum.Q));
-                summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.q(bum.iiu));
+                summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.SchemeName(bum.Q));
+                summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.SchemeName(bum.iiu));
             }
             CollectionUtil.j(bvy, "SSLNegotiatedVersion", protocolName);
             CollectionUtil.j(bvy, "SSLNegotiatedCipher", cipher.v());

@@ -412,10 +412,10 @@ namespace CloudStorage
 				// The host receives the default verdict (accept only when the status equals iie)
 				// and may overwrite accept[0] to change it.
 				bool[] accept = new bool[] {
-					validationStatus == HostNameMatcher.iie
+					validationStatus == HostNameMatcher.ChainOk
 				};
 				
-				if (validationStatus != HostNameMatcher.iie) {
+				if (validationStatus != HostNameMatcher.ChainOk) {
 					// A failing status code is prefixed in brackets so the host can see it next to
 					// the description.
 					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
@@ -425,7 +425,7 @@ namespace CloudStorage
 				return accept[0];
 			}
 			// With no host callbacks, only a status equal to iie is accepted.
-			return validationStatus == HostNameMatcher.iie;
+			return validationStatus == HostNameMatcher.ChainOk;
 		}
 		
 		private void ReportClientHello(string sMsgToSend, string hexMsg, int[] arr, string[] strs, string[] strs2, string[] strs3)
@@ -439,16 +439,16 @@ namespace CloudStorage
 			if (clientEvents != null) {
 				
 				bool[] accept = new bool[] {
-					validationStatus == HostNameMatcher.iie
+					validationStatus == HostNameMatcher.ChainOk
 				};
 				
-				if (validationStatus != HostNameMatcher.iie) {
+				if (validationStatus != HostNameMatcher.ChainOk) {
 					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
 				}
 				clientEvents.s("", cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
-			return validationStatus == HostNameMatcher.iie;
+			return validationStatus == HostNameMatcher.ChainOk;
 		}
 		
 		private void InitializeReceiveBuffer()
@@ -676,7 +676,7 @@ namespace CloudStorage
 				return null;
 			}
 			byte contentType = buffer.GetByteAt(offset);
-			if (HostNameMatcher.b(contentType)) {
+			if (HostNameMatcher.IsContentType(contentType)) {
 				int length = buffer.GetUInt16At(offset + 3);
 				// The length at offset+3 excludes the header. For example, a length of 256 needs
 				// 261 bytes, and only then is the record returned as a view of exactly those
@@ -734,29 +734,29 @@ namespace CloudStorage
 			// The three secrets must be derived before the keys and IVs below, because those are
 			// expanded from clientTrafficSecret and serverTrafficSecret. Key lengths come from
 			// hi.p() and IV lengths from hi.x().
-			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.V, h4, HostNameMatcher.iii);
+			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			// Secrets go to the key log only when a log path has been set; an empty path turns
 			// logging off.
 			if (KeyLogFile.Length > 0)
 				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.C, clientTrafficSecret);
 			LogHexDump("context.Tls13_ClientTrafficSecret", clientTrafficSecret);
 			
-			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.t, h4, HostNameMatcher.iii);
+			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
 				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.C, serverTrafficSecret);
 			LogHexDump("context.Tls13_ServerTrafficSecret", serverTrafficSecret);
 			
-			PreviousContext.iis = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.A, h4, HostNameMatcher.iii);
+			PreviousContext.iis = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
 				AppendToLog("EXPORTER_SECRET", PreviousContext.C, PreviousContext.iis);
 			LogHexDump("context.Tls13_ExportSecret", PreviousContext.iis);
-			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.iii);
+			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.O);
-			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.iii);
+			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.iit);
-			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.iii);
+			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.f);
-			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.iii);
+			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.W);
 		}
 		
@@ -765,7 +765,7 @@ namespace CloudStorage
 			string[] names = StringUtil2.J(schemes, ",", true, false);
 			int[] codes = new int[names.Length];
 			for (int n = 0; n < names.Length; n++) {
-				codes[n] = HostNameMatcher.D(names[n]);
+				codes[n] = HostNameMatcher.SchemeCode(names[n]);
 			}
 			ObjectList2 result = new ObjectList2();
 			int keyType = 0;

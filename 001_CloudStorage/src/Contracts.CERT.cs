@@ -252,9 +252,9 @@ namespace CloudStorage {
 	/// <summary>Host-name matching against a certificate's subject and alternative names.</summary>
 	internal static class HostNameMatcher {
 		/// <summary>Chain status: OK, a certificate outside its validity, a root not trusted.</summary>
-		public static uint iie { get { return 0; } }
-		public static uint iif { get { return 0x800B0101; } }
-		public static uint Q { get { return 0x800B0109; } }
+		public static uint ChainOk { get { return 0; } }
+		public static uint ChainExpired { get { return 0x800B0101; } }
+		public static uint ChainUntrustedRoot { get { return 0x800B0109; } }
 
 		/// <summary>True when the subject's CN matches the host.</summary>
 		public static bool MatchesName(string subject, string host) {
@@ -274,8 +274,8 @@ namespace CloudStorage {
 			}
 			return false;
 		}
-		public static bool v(string subject, string host) { return MatchesName(subject, host); }
-		public static bool I(string subjectAltNames, string host) { return MatchesAnyName(subjectAltNames, host); }
+		public static bool MatchesCommonName(string subject, string host) { return MatchesName(subject, host); }
+		public static bool MatchesAltName(string subjectAltNames, string host) { return MatchesAnyName(subjectAltNames, host); }
 
 		private static string[] SplitNames(string text) { return (text ?? "").Split(new[] { ',' }, StringSplitOptions.RemoveEmptyEntries); }
 		/// <summary>A certificate name against a host: case-insensitive, "*." matching one leftmost label.</summary>
@@ -289,29 +289,29 @@ namespace CloudStorage {
 		}
 
 		// ---- TLS labels and markers ----
-		private static byte[] L(string text) { return Encoding.ASCII.GetBytes(text); }
+		private static byte[] Ascii(string text) { return Encoding.ASCII.GetBytes(text); }
 		/// <summary>TLS 1.0-1.2 PRF labels: master secret (o), key expansion (P), export keys (y, e) and IVs (G).</summary>
-		public static byte[] o { get { return L("master secret"); } }
-		public static byte[] P { get { return L("key expansion"); } }
-		public static byte[] y { get { return L("client write key"); } }
-		public static byte[] e { get { return L("server write key"); } }
-		public static byte[] G { get { return L("IV block"); } }
+		public static byte[] MasterSecretLabel { get { return Ascii("master secret"); } }
+		public static byte[] KeyExpansionLabel { get { return Ascii("key expansion"); } }
+		public static byte[] ClientWriteKeyLabel { get { return Ascii("client write key"); } }
+		public static byte[] ServerWriteKeyLabel { get { return Ascii("server write key"); } }
+		public static byte[] IvBlockLabel { get { return Ascii("IV block"); } }
 		/// <summary>TLS 1.3 key schedule labels.</summary>
-		public static byte[] m { get { return L("derived"); } }
-		public static byte[] k { get { return L("c hs traffic"); } }
-		public static byte[] j { get { return L("s hs traffic"); } }
-		public static byte[] d { get { return L("finished"); } }
-		public static byte[] V { get { return L("c ap traffic"); } }
-		public static byte[] t { get { return L("s ap traffic"); } }
-		public static byte[] A { get { return L("exp master"); } }
+		public static byte[] DerivedLabel { get { return Ascii("derived"); } }
+		public static byte[] ClientHandshakeTrafficLabel { get { return Ascii("c hs traffic"); } }
+		public static byte[] ServerHandshakeTrafficLabel { get { return Ascii("s hs traffic"); } }
+		public static byte[] FinishedLabel { get { return Ascii("finished"); } }
+		public static byte[] ClientApplicationTrafficLabel { get { return Ascii("c ap traffic"); } }
+		public static byte[] ServerApplicationTrafficLabel { get { return Ascii("s ap traffic"); } }
+		public static byte[] ExporterMasterLabel { get { return Ascii("exp master"); } }
 		/// <summary>The HKDF label prefix kind ("tls13 ").</summary>
-		public static int iii { get { return 0; } }
+		public static int LabelPrefixKind { get { return 0; } }
 		/// <summary>The downgrade markers of a TLS 1.3 server's random (to 1.2: Z, to 1.1 or below: ol) and the HelloRetryRequest random (oo).</summary>
-		public static byte[] Z { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x01 }; } }
-		public static byte[] ol { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x00 }; } }
-		public static byte[] oo { get { return StringUtil2.Vx("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
+		public static byte[] DowngradeToTls12 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x01 }; } }
+		public static byte[] DowngradeToTls11 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x00 }; } }
+		public static byte[] HelloRetryRequestRandom { get { return StringUtil2.Vx("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
 		/// <summary>True for a TLS record content type (change_cipher_spec, alert, handshake, application_data, heartbeat).</summary>
-		public static bool b(byte contentType) { return contentType >= 20 && contentType <= 24; }
+		public static bool IsContentType(byte contentType) { return contentType >= 20 && contentType <= 24; }
 
 		private static readonly string[] GroupNames = { "23:ecdhe_secp256r1", "24:ecdhe_secp384r1", "25:ecdhe_secp521r1", "29:ecdhe_x25519", "30:ecdhe_x448",
 			"256:ffdhe_2048", "257:ffdhe_3072", "258:ffdhe_4096", "259:ffdhe_6144", "260:ffdhe_8192" };
@@ -331,15 +331,15 @@ namespace CloudStorage {
 			return null;
 		}
 		/// <summary>The id of a group name ("ecdhe_secp256r1", "ffdhe_2048"...; 0 when unknown).</summary>
-		public static int a(string groupName) { return Code(GroupNames, groupName); }
+		public static int GroupCode(string groupName) { return Code(GroupNames, groupName); }
 		/// <summary>The code of a signature scheme name ("rsa_pss_sha256", "ecdsa_secp256r1_sha256"...).</summary>
-		public static int D(string schemeName) { return Code(SchemeNames, schemeName); }
+		public static int SchemeCode(string schemeName) { return Code(SchemeNames, schemeName); }
 		/// <summary>The name of a group id.</summary>
-		public static string l(int code) { return Name(GroupNames, code) ?? code.ToString(); }
+		public static string GroupName(int code) { return Name(GroupNames, code) ?? code.ToString(); }
 		/// <summary>The name of a signature scheme (its number when unknown).</summary>
-		public static string q(int code) { return Name(SchemeNames, code) ?? code.ToString(); }
+		public static string SchemeName(int code) { return Name(SchemeNames, code) ?? code.ToString(); }
 		/// <summary>The hash of a signature scheme.</summary>
-		public static string v(int scheme) {
+		public static string SchemeHash(int scheme) {
 			switch (scheme & 0xFF00) {
 			case 0x0200: return "SHA1";
 			case 0x0500: return "SHA384";
@@ -349,7 +349,7 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>The name of an alert description.</summary>
-		public static string l(int code, bool tls13) {
+		public static string AlertName(int code, bool tls13) {
 			switch (code) {
 			case 0: return "close_notify"; case 10: return "unexpected_message"; case 20: return "bad_record_mac"; case 21: return "decryption_failed";
 			case 22: return "record_overflow"; case 30: return "decompression_failure"; case 40: return "handshake_failure"; case 41: return "no_certificate";
@@ -364,9 +364,9 @@ namespace CloudStorage {
 		}
 
 		/// <summary>a followed by b.</summary>
-		public static byte[] C(byte[] a, byte[] b) { return Asn1Node.Concat(a, b); }
+		public static byte[] Concat(byte[] a, byte[] b) { return Asn1Node.Concat(a, b); }
 		/// <summary>a, b and c one after another.</summary>
-		public static byte[] K(byte[] a, byte[] b, byte[] c) { return Asn1Node.Concat(a, b, c); }
+		public static byte[] Concat(byte[] a, byte[] b, byte[] c) { return Asn1Node.Concat(a, b, c); }
 	}
 
 	/// <summary>ChainValidator's members that the other files call and ChainValidator.cs does not hold.</summary>

@@ -33,7 +33,7 @@ namespace CloudStorage {
 		/// <summary>The chain-policy flags for the checks asked (CERT_CHAIN_REVOCATION_CHECK_CHAIN when any).</summary>
 		public int GetCheckFlags() { return Mode == 0 ? 0 : 0x20000000; }
 		/// <summary>The revocation checks asked (ChainValidator's options).</summary>
-		public int U() { return Mode; }
+		public int Checks() { return Mode; }
 	}
 
 	/// <summary>The record layer above a TLS handshake: receives plaintext, sends records, reports state.</summary>

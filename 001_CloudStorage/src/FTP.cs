@@ -182,7 +182,7 @@ namespace CloudStorage {
                 ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.b((byte[])this.Certificates[this.Index],"CERTIFICATE")));
                 CertificatePem+=(string)ParsedCertificates[this.Index];
               }
-              CheckRevocation=Owner.bvo.U();
+              CheckRevocation=Owner.bvo.Checks();
               // The host name is passed only on the server side and only while bit 31 of bvc is
               // clear; bvd is passed only on the server side when ut() holds. Otherwise empty
               // strings are passed.
@@ -199,7 +199,7 @@ namespace CloudStorage {
             ResultCode=AwaitedResult;
             // Success is logged only when revocation checking was requested and the result equals
             // iie.
-            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.iie)Owner.ReportSslStatus("OCSP/CRL check OK.");
+            if(CheckRevocation!=0&&ResultCode==HostNameMatcher.ChainOk)Owner.ReportSslStatus("OCSP/CRL check OK.");
             // A non-empty error status is reported through j with code 280. Processing continues
             // after that call, as shown here.
             if(!StringUtil2.IsNullOrEmpty(ErrorStatus[0])) {
@@ -214,7 +214,7 @@ namespace CloudStorage {
             Party=Owner.buk?"Server":"Client";
             // Any result other than iie is reported as an error. It does not throw here, because g
             // or m below makes the final accept or reject decision.
-            if(!(ResultCode==HostNameMatcher.iie)) {
+            if(!(ResultCode==HostNameMatcher.ChainOk)) {
               ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.W((long)ResultCode,4,true)," ",this.Messages[0]});
               Owner.ReportSslStatus(ErrorMessage);
               Owner.RaiseAlert(280,ErrorMessage);
@@ -270,7 +270,7 @@ namespace CloudStorage {
           if(i!=0) {
             // The input is combined with the C and iim values before hashing. The signature is
             // then read as a length-prefixed block from Source.
-            this.Digest=HostNameMatcher.K(this.Owner.bun.C,this.Owner.bun.iim,Input);
+            this.Digest=HostNameMatcher.Concat(this.Owner.bun.C,this.Owner.bun.iim,Input);
             Hasher=this.Owner.jG(HashName);
             this.Digest=Hasher.ComputeHash(this.Digest);
             this.Signature=Source.ReadBytes(Source.ReadInt16());

@@ -209,7 +209,7 @@ namespace CloudStorage {
 		}
 
 		// ---- signatures ----
-		private static string SchemeHash(int scheme) { return HostNameMatcher.v(scheme); }
+		private static string SchemeHash(int scheme) { return HostNameMatcher.SchemeHash(scheme); }
 		private static bool IsPss(int scheme) { return (scheme >= 0x0804 && scheme <= 0x0806) || (scheme >= 0x0809 && scheme <= 0x080b); }
 		/// <summary>Verifies the peer's CertificateVerify: TLS 1.3 content with the scheme iiu, else a hash (or MD5+SHA-1).</summary>
 		public bool Ay(byte[] data, byte[] signature, string hashName) {

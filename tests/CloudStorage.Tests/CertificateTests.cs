@@ -62,7 +62,7 @@ namespace CloudStorage.Tests {
         Assert.Equal(275u, ChainValidator.VerifyChainAsync(der, chain, trusted, "", 0, "other.example.test", "", messages, errors, 0, false).Result);
         Assert.Equal("Server name does not match server certificate", errors[0]);
         // Without the certificate among the trusted ones, the chain ends in an untrusted root.
-        Assert.Equal(HostNameMatcher.Q, ChainValidator.VerifyChainAsync(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
+        Assert.Equal(HostNameMatcher.ChainUntrustedRoot, ChainValidator.VerifyChainAsync(der, chain, "", "", 0, "www.example.test", "", messages, errors, 0, false).Result);
       } finally {
         Directory.Delete(dir, true);
       }
