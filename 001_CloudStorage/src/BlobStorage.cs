@@ -476,10 +476,10 @@ namespace CloudStorage {
 			RequireValue (copyIdValue, "CopyId must be specified when calling this method.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), destBlob, url);
-			Jm ("comp", "copy");
-			Jm ("copyid", copyIdValue);
-			this.q ("x-ms-copy-action", "abort");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("comp", "copy");
+			AddParam ("copyid", copyIdValue);
+			this.AddHeader ("x-ms-copy-action", "abort");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 5, "");
 		}
 
@@ -508,9 +508,9 @@ namespace CloudStorage {
 			this.RequireValue (appendBlob, "AppendBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), appendBlob, url);
-			Jm ("comp", "appendblock");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "appendblock");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			UploadData (url.GetText (), false);
 		}
 
@@ -531,12 +531,12 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			long end = byteOffset + pageCount * 512 - 1;
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "page");
-			this.q ("x-ms-page-write", "clear");
+			AddParam ("comp", "page");
+			this.AddHeader ("x-ms-page-write", "clear");
 			rdf.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
-			this.q ("x-ms-range", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			this.AddHeader ("x-ms-range", rdf.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
 			SendTextRequest (url.GetText (), 5, "");
 		}
@@ -556,7 +556,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 
 			if (copySourceUrl.Length () > 0) {
-				this.q ("x-ms-copy-source", copySourceUrl.GetText ());
+				this.AddHeader ("x-ms-copy-source", copySourceUrl.GetText ());
 			} else {
 				// The source URL is always built with https, whatever UseHttps is set to. The
 				// setting is restored in finally, so a failure in BuildUrl cannot leave it
@@ -573,7 +573,7 @@ namespace CloudStorage {
 					url.AppendUrlEncoded (this.snapshot.GetText ());
 				}
 
-				this.q ("x-ms-copy-source", url.GetText ());
+				this.AddHeader ("x-ms-copy-source", url.GetText ());
 			}
 
 			// DestContainer, when given, overrides the Container property for the destination
@@ -581,16 +581,16 @@ namespace CloudStorage {
 			rdf.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
 			rdf.Trim ();
 			this.BuildUrl (rdf.GetText (), destBlob, url);
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (sendMetadataOnCopy) {
 				this.AddMetadataHeaders (metadata);
 			}
 			// Same overwrite rule as CreateBlob: without rcr, an existing destination makes the
 			// copy fail.
 			if (! rcr) {
-				this.q ("If-None-Match", "*");
+				this.AddHeader ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 5, "");
@@ -633,8 +633,8 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			BlobTypeToString (blobType, rdf);
-			this.q ("x-ms-blob-type", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			this.AddHeader ("x-ms-blob-type", rdf.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (blobType == 1) {
 				base.Z ("x-ms-blob-content-length", pageBlobSize);
 			}
@@ -645,9 +645,9 @@ namespace CloudStorage {
 			// Without rcr, If-None-Match "*" makes the create fail when the blob already exists.
 			// With rcr, overwriting is allowed, conditioned on IfMatch when it is set.
 			if (! rcr) {
-				this.q ("If-None-Match", "*");
+				this.AddHeader ("If-None-Match", "*");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			if (blobType == 0) {
@@ -671,7 +671,7 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
+			AddParam ("restype", "container");
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
@@ -683,9 +683,9 @@ namespace CloudStorage {
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "snapshot");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "snapshot");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (sendMetadataOnSnapshot) {
 				this.AddMetadataHeaders (metadata);
 			}
@@ -705,12 +705,12 @@ namespace CloudStorage {
 			if (this.snapshot.Length () == 0 && (deleteAction < 0 || deleteAction > 2)) throw new ServiceException (202, "DeleteAction must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.GetText ());
+				AddParam ("snapshot", this.snapshot.GetText ());
 			} else if (! (deleteAction < 1)) {
-				this.q ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
+				this.AddHeader ("x-ms-delete-snapshots", deleteAction == 1 ? "only" : "include");
 			}
 
 			SendTextRequest (url.GetText (), 6, "");
@@ -720,9 +720,9 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("restype", "container");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			SendTextRequest (url.GetText (), 6, "");
 		}
 
@@ -732,11 +732,11 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			TextBuffer range = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JV ("snapshot", this.snapshot.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParamIfSet ("snapshot", this.snapshot.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			eG (range);
-			JY ("x-ms-range", range.GetText ());
+			AddHeaderIfSet ("x-ms-range", range.GetText ());
 
 			try {
 				SetDownloadMode (true);
@@ -756,9 +756,9 @@ namespace CloudStorage {
 		public void FetchBlobProperties (string blob) {
 			CheckContainer ();
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
-			JY ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (this.snapshot.Length () == 0) {
-				JY ("x-ms-lease-id", leaseId.GetText ());
+				AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			}
 			BlobItem item = new BlobItem ();
 			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
@@ -781,9 +781,9 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddParam ("comp", "acl");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 1, "");
 			signedIdentifiers.Clear ();
 			ParseSignedIdentifiers ();
@@ -794,8 +794,8 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			SendTextRequest (url.GetText (), 3, "");
 			ContainerItem item = new ContainerItem ();
 			ReadContainerHeaders (container.GetText (), item);
@@ -830,19 +830,19 @@ namespace CloudStorage {
 			rdf.Clear ();
 			try {
 				TextBuffer resource = new TextBuffer ();
-				Jm ("sv", apiVersion.GetText ());
-				JV ("sp", permissions);
-				JV ("st", startTime);
-				JV ("se", expiryTime);
+				AddParam ("sv", apiVersion.GetText ());
+				AddParamIfSet ("sp", permissions);
+				AddParamIfSet ("st", startTime);
+				AddParamIfSet ("se", expiryTime);
 				if (GetLength (blob) > 0) {
 					if (this.snapshot.Length () > 0) {
-						Jm ("snapshot", this.snapshot.GetText ());
-						Jm ("sr", "bs");
+						AddParam ("snapshot", this.snapshot.GetText ());
+						AddParam ("sr", "bs");
 					} else {
-						Jm ("sr", "b");
+						AddParam ("sr", "b");
 					}
 				} else {
-					Jm ("sr", "c");
+					AddParam ("sr", "c");
 				}
 
 				resource.Set (container.GetText ());
@@ -855,8 +855,8 @@ namespace CloudStorage {
 				// se and the others set above cannot be overridden before signing.
 				this.AddCustomQueryParameters (true);
 				signer.W (account.GetText (), accessKey.GetText ());
-				signer.AB ("blob", resource.GetText (), rda, rdf);
-				Jm ("sig", rdf.GetText ());
+				signer.AB ("blob", resource.GetText (), pendingParams, rdf);
+				AddParam ("sig", rdf.GetText ());
 				this.BuildUrl (container.GetText (), blob, resource);
 				BuildRequestUrl (resource.GetText (), rdf);
 			} finally {
@@ -885,29 +885,29 @@ namespace CloudStorage {
 			if (leaseAction == 4 && duration != - 1 && (duration < 0 || duration > 60)) throw new ServiceException (202, "When LeaseAction is 4, Duration must be -1 (unspecified), or a number of seconds in the range 0 to 60.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "lease");
+			AddParam ("comp", "lease");
 			LeaseActionToString (leaseAction, rdf);
-			this.q ("x-ms-lease-action", rdf.GetText ());
+			this.AddHeader ("x-ms-lease-action", rdf.GetText ());
 			if (GetLength (blob) == 0) {
-				Jm ("restype", "container");
+				AddParam ("restype", "container");
 			} else {
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			}
 
 			if (leaseAction >= 1 && ! (leaseAction > 3)) {
-				this.q ("x-ms-lease-id", leaseId.GetText ());
+				this.AddHeader ("x-ms-lease-id", leaseId.GetText ());
 			}
 
 			if (leaseAction == 0 || leaseAction == 2) {
-				JY ("x-ms-proposed-lease-id", newLeaseId);
+				AddHeaderIfSet ("x-ms-proposed-lease-id", newLeaseId);
 			}
 
 			if (leaseAction == 0) {
-				this.S ("x-ms-lease-duration", duration);
+				this.AddHeaderInt ("x-ms-lease-duration", duration);
 			}
 
 			if (leaseAction == 4 && ! (duration == - 1)) {
-				this.S ("x-ms-lease-break-period", duration);
+				this.AddHeaderInt ("x-ms-lease-break-period", duration);
 			}
 
 			SendTextRequest (url.GetText (), 5, "");
@@ -935,11 +935,11 @@ namespace CloudStorage {
 			CheckContainer ();
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "list");
-			JV ("marker", blobMarker.GetText ());
-			JV ("prefix", prefix.GetText ());
-			JV ("delimiter", delimiter.GetText ());
+			AddParam ("restype", "container");
+			AddParam ("comp", "list");
+			AddParamIfSet ("marker", blobMarker.GetText ());
+			AddParamIfSet ("prefix", prefix.GetText ());
+			AddParamIfSet ("delimiter", delimiter.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
@@ -956,7 +956,7 @@ namespace CloudStorage {
 			}
 
 			this.T (include, ",", rdf);
-			JV ("include", rdf.GetText ());
+			AddParamIfSet ("include", rdf.GetText ());
 			SendTextRequest (url.GetText (), 1, "");
 			if (! base.m || blobMarker.Length () == 0) {
 				blobs.Clear ();
@@ -979,13 +979,13 @@ namespace CloudStorage {
 			if (this.snapshot.Length () == 0 && (blockListType < 0 || blockListType > 2)) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blockBlob, url);
-			Jm ("comp", "blocklist");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("comp", "blocklist");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (this.snapshot.Length () > 0) {
-				Jm ("snapshot", this.snapshot.GetText ());
+				AddParam ("snapshot", this.snapshot.GetText ());
 			} else {
 				BlockListTypeToString (blockListType, true, rdf);
-				Jm ("blocklisttype", rdf.GetText ());
+				AddParam ("blocklisttype", rdf.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -995,9 +995,9 @@ namespace CloudStorage {
 		public void ListContainers () {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl ("", "", url);
-			Jm ("comp", "list");
-			JV ("marker", containerMarker.GetText ());
-			JV ("prefix", prefix.GetText ());
+			AddParam ("comp", "list");
+			AddParamIfSet ("marker", containerMarker.GetText ());
+			AddParamIfSet ("prefix", prefix.GetText ());
 			U ((this.maxResults > 0), "maxresults", this.maxResults);
 			e (listWithMetadata, "include", "metadata");
 			SendTextRequest (url.GetText (), 1, "");
@@ -1018,15 +1018,15 @@ namespace CloudStorage {
 			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "pagelist");
-			JV ("snapshot", this.snapshot.GetText ());
-			JV ("prevsnapshot", previousSnapshot.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "pagelist");
+			AddParamIfSet ("snapshot", this.snapshot.GetText ());
+			AddParamIfSet ("prevsnapshot", previousSnapshot.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (R.Length () > 0) {
 				rdf.Set ("bytes=");
 				rdf.Append (R.GetText ());
-				JY ("x-ms-range", rdf.GetText ());
+				AddHeaderIfSet ("x-ms-range", rdf.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -1056,12 +1056,12 @@ namespace CloudStorage {
 				// UploadInBlocks clears it right after anyway.
 				if (! base.N) {
 					base.N = true;
-					this.mR ();
+					this.ClearParams ();
 				}
 				TextBuffer savedHeaders = new TextBuffer ();
 				BlobItem item = new BlobItem ();
 				ObjectList existingMetadata = new ObjectList ();
-				JY ("If-Match", ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 				// The caller's extra headers are set aside for the probe request and put back
 				// afterwards. This way the probe does not send them, and they do not leak into it.
 				savedHeaders.CopyFrom (this.otherHeaders);
@@ -1084,30 +1084,30 @@ namespace CloudStorage {
 				this.ParseBlockListString (blockListString);
 				TextBuffer url = new TextBuffer ();
 				this.BuildUrl (container.GetText (), blockBlob, url);
-				Jm ("comp", "blocklist");
+				AddParam ("comp", "blocklist");
 				// The probe's ETag takes precedence over the IfMatch property. The commit then
 				// succeeds only if the blob has not changed since the probe, for example ETag
 				// "0x8D1" from the probe overrides IfMatch "0x8D0".
-				JY ("If-Match", GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
 				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
 				// back. Omitting it would make the commit drop the existing metadata.
 				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
 				// The lease Id is sent only when the probe reports the blob as leased. An unleased
 				// blob is committed without one.
 				if (item.LL ()) {
-					JY ("x-ms-lease-id", leaseId.GetText ());
+					AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 				}
 
 				// The stored content headers are copied only when the caller supplied no
 				// x-ms-blob- header of their own. If the caller set any of them, the caller's
 				// values win and none are carried over.
 				if (! this.otherHeaders.Contains ("x-ms-blob-")) {
-					JY ("x-ms-blob-cache-control", item.M ());
-					JY ("x-ms-blob-content-disposition", item.S ());
-					JY ("x-ms-blob-content-encoding", item.K ());
-					JY ("x-ms-blob-content-language", item.Y ());
-					JY ("x-ms-blob-content-md5", item.W ());
-					JY ("x-ms-blob-content-type", item.T ());
+					AddHeaderIfSet ("x-ms-blob-cache-control", item.M ());
+					AddHeaderIfSet ("x-ms-blob-content-disposition", item.S ());
+					AddHeaderIfSet ("x-ms-blob-content-encoding", item.K ());
+					AddHeaderIfSet ("x-ms-blob-content-language", item.Y ());
+					AddHeaderIfSet ("x-ms-blob-content-md5", item.W ());
+					AddHeaderIfSet ("x-ms-blob-content-type", item.T ());
 				}
 
 				this.b ();
@@ -1146,13 +1146,13 @@ namespace CloudStorage {
 			long dataSize = eI (blobData);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "page");
-			this.q ("x-ms-page-write", "update");
+			AddParam ("comp", "page");
+			this.AddHeader ("x-ms-page-write", "update");
 			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
 			rdf.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
-			this.q ("x-ms-range", rdf.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			this.AddHeader ("x-ms-range", rdf.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
 			UploadData (url.GetText (), false);
 		}
@@ -1168,11 +1168,11 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			if (GetLength (blob) > 0) {
-				JV ("snapshot", this.snapshot.GetText ());
+				AddParamIfSet ("snapshot", this.snapshot.GetText ());
 			}
 
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			H (false, - 1L, false);
 
 			this.SendTextRequest (url.GetText (), method, body, false);
@@ -1193,11 +1193,11 @@ namespace CloudStorage {
 			if (publicAccess < 0 || publicAccess > 2) throw new ServiceException (202, "PublicAccess must be 0, 1, or 2.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), "", url);
-			Jm ("restype", "container");
-			Jm ("comp", "acl");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("restype", "container");
+			AddParam ("comp", "acl");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (publicAccess > 0) {
-				this.q ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
+				this.AddHeader ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
 			}
 
 			this.b ();
@@ -1224,7 +1224,7 @@ namespace CloudStorage {
 			this.RequireValue (blob, "Blob must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "undelete");
+			AddParam ("comp", "undelete");
 			SendTextRequest (url.GetText (), 5, "");
 		}
 
@@ -1246,15 +1246,15 @@ namespace CloudStorage {
 
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
-			JY ("x-ms-blob-cache-control", item.M ());
-			JY ("x-ms-blob-content-disposition", item.S ());
-			JY ("x-ms-blob-content-encoding", item.K ());
-			JY ("x-ms-blob-content-language", item.Y ());
-			JY ("x-ms-blob-content-md5", item.W ());
-			JY ("x-ms-blob-content-type", item.T ());
+			AddParam ("comp", "properties");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
+			AddHeaderIfSet ("x-ms-blob-cache-control", item.M ());
+			AddHeaderIfSet ("x-ms-blob-content-disposition", item.S ());
+			AddHeaderIfSet ("x-ms-blob-content-encoding", item.K ());
+			AddHeaderIfSet ("x-ms-blob-content-language", item.Y ());
+			AddHeaderIfSet ("x-ms-blob-content-md5", item.W ());
+			AddHeaderIfSet ("x-ms-blob-content-type", item.T ());
 
 			SendTextRequest (url.GetText (), 5, "");
 		}
@@ -1265,8 +1265,8 @@ namespace CloudStorage {
 			this.BuildUrl (container.GetText (), blob, url);
 			// An empty blob name targets the container's metadata instead of a blob's.
 			e (GetLength (blob) == 0, "restype", "container");
-			Jm ("comp", "metadata");
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("comp", "metadata");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 
 			this.AddMetadataHeaders (metadata);
 
@@ -1285,16 +1285,16 @@ namespace CloudStorage {
 			if (sequenceNumAction >= 2 && newSequenceNum < 0) throw new ServiceException (202, "When SequenceNumAction is 2 or 3, NewSequenceNum must be a value in the range 0 to 2^63 - 1.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
-			Jm ("comp", "properties");
-			JY ("x-ms-lease-id", leaseId.GetText ());
-			JY ("If-Match", ifMatch.GetText ());
+			AddParam ("comp", "properties");
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
+			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (! (newSize == - 1)) {
 				base.Z ("x-ms-blob-content-length", newSize);
 			}
 
 			if (sequenceNumAction != 0) {
 				this.SequenceNumActionToString (sequenceNumAction, rdf);
-				this.q ("x-ms-sequence-number-action", rdf.GetText ());
+				this.AddHeader ("x-ms-sequence-number-action", rdf.GetText ());
 				if (! (sequenceNumAction < 2)) {
 					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
 				}
@@ -1317,7 +1317,7 @@ namespace CloudStorage {
 					headerName.Append (entry.v ());
 				}
 
-				this.q (headerName.GetText (), entry.e ());
+				this.AddHeader (headerName.GetText (), entry.e ());
 			}
 		}
 
@@ -1393,7 +1393,7 @@ namespace CloudStorage {
 		protected internal void FetchBlobHeaders (string blob, string snapshotTime, BlobItem item) {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			JV ("snapshot", snapshotTime);
+			AddParamIfSet ("snapshot", snapshotTime);
 			SendTextRequest (url.GetText (), 3, "");
 			ReadBlobHeaders (blob, snapshotTime, item);
 		}
@@ -1854,7 +1854,7 @@ namespace CloudStorage {
 		private void PutBlock (string blob, string blockId, TextBuffer encodedId, ByteBuffer data) {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			Jm ("comp", "block");
+			AddParam ("comp", "block");
 			encodedId.Clear ();
 			if (this.encodeBlockIds) {
 				encodedId.Set (blockId, GetLength (blockId));
@@ -1862,8 +1862,8 @@ namespace CloudStorage {
 				encodedId.Set (blockId);
 			}
 
-			Jm ("blockid", encodedId.GetText ());
-			JY ("x-ms-lease-id", leaseId.GetText ());
+			AddParam ("blockid", encodedId.GetText ());
+			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (data != null) {
 				SendRequestBody (url.GetText (), 5, data.ToArray (), data.Length (), false);
 			} else {
@@ -1927,7 +1927,7 @@ namespace CloudStorage {
 				// N marks that a multi-request upload is in progress. SendRequestBody checks it
 				// and keeps shared state between the block requests.
 				base.N = true;
-				this.mR ();
+				this.ClearParams ();
 				if (transferOffset < dataSize) {
 					if (transferOffset == 0) {
 						blocks.Clear ();
@@ -1995,8 +1995,8 @@ namespace CloudStorage {
 		private void AddCustomQueryParameters (bool skipExisting) {
 			for (int i = 0; i < this.queryParameters.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) this.queryParameters [i];
-				if (!(skipExisting && JX (rda, parameter.GetName ()))) {
-					Jm (parameter.GetName (), parameter.GetValue ());
+				if (!(skipExisting && HasParam (pendingParams, parameter.GetName ()))) {
+					AddParam (parameter.GetName (), parameter.GetValue ());
 				}
 			}
 
@@ -2053,15 +2053,15 @@ namespace CloudStorage {
 						name.KeepRange (0, separator);
 					} else continue;
 
-					Jm (name.GetText (), value.GetText ());
+					AddParam (name.GetText (), value.GetText ());
 				}
 
 			}
 
 			// The rebuilt query follows the order of rda, so parameters added earlier appear
 			// first.
-			for (int i = 0; i < rda.Count; i ++) {
-				NameValuePair parameter = (NameValuePair) rda [i];
+			for (int i = 0; i < pendingParams.Count; i ++) {
+				NameValuePair parameter = (NameValuePair) pendingParams [i];
 				result.Append (i > 0 ? '&' : '?');
 				result.AppendUrlEncoded (parameter.GetName ());
 				result.Append ('=');
@@ -2077,7 +2077,7 @@ namespace CloudStorage {
 		/// </summary>
 		private void AddRequestHeaders () {
 			TextBuffer line = new TextBuffer ();
-			this.q ("x-ms-version", apiVersion.GetText ());
+			this.AddHeader ("x-ms-version", apiVersion.GetText ());
 			HeaderParser parser = new HeaderParser ();
 			HeaderEntry2 header = null;
 			parser.C (this.otherHeaders.GetText (), "\r\n");
@@ -2091,7 +2091,7 @@ namespace CloudStorage {
 					line.RemoveStart (colon + 1);
 					line.Trim ();
 					header.SetValue (line.GetText ());
-					rcz.Add ((object) header);
+					pendingHeaders.Add ((object) header);
 				} else if (header != null) {
 					line.Trim ();
 					header.AppendValue (" " );
@@ -2115,7 +2115,7 @@ namespace CloudStorage {
 					TextBuffer signature = new TextBuffer ();
 					J (method, methodName);
 					signer.W (account.GetText (), accessKey.GetText ());
-					signer.J (methodName.GetText (), url, rda, rcz, signature);
+					signer.J (methodName.GetText (), url, pendingParams, pendingHeaders, signature);
 					base.Nj (signature.GetText ());
 				}
 
@@ -2128,8 +2128,8 @@ namespace CloudStorage {
 		private void BuildHeaderString () {
 			TextBuffer headers = new TextBuffer ();
 			NameValuePair header = null;
-			for (int i = 0; i < rcz.Count; i ++) {
-				header = (NameValuePair) rcz [i];
+			for (int i = 0; i < pendingHeaders.Count; i ++) {
+				header = (NameValuePair) pendingHeaders [i];
 				headers.Append (header.GetName ());
 				headers.Append (": ");
 				headers.Append (header.GetValue ());
@@ -2180,7 +2180,7 @@ namespace CloudStorage {
 				// During a block upload the base N flag is true, so this reset is skipped and
 				// state survives between blocks. UploadInBlocks and CommitBlockList clear N and
 				// reset the request themselves in their own finally blocks.
-				if (!base.N) this.mR ();
+				if (!base.N) this.ClearParams ();
 				this.mS ();
 				ResetRequest ();
 			}

@@ -461,7 +461,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_cancel_large_file", url);
-    Jm("fileId", multipartFileId);
+    AddParam("fileId", multipartFileId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -510,7 +510,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       ObjectList partList = new ObjectList();
       rdf.Clear();
@@ -677,7 +677,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_key", url);
-    Jm("applicationKeyId", keyId);
+    AddParam("applicationKeyId", keyId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -690,8 +690,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_delete_bucket", url);
-    Jm("accountId", accountInfo.p());
-    Jm("bucketId", bucketId);
+    AddParam("accountId", accountInfo.p());
+    AddParam("bucketId", bucketId);
     SendTextRequest(url.GetText(), 1, "");
   }
 
@@ -706,7 +706,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       StringList fileIds = new StringList();
       TextBuffer url = new TextBuffer();
@@ -716,8 +716,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // sends no delete request.
       for (int i = fileIds.GetCount() - 1; !(i < 0); i--) 
       {
-        Jm("fileName", fileName);
-        Jm("fileId", fileIds.Get(i));
+        AddParam("fileName", fileName);
+        AddParam("fileId", fileIds.Get(i));
         SendTextRequest(url.GetText(), 1, "");
       }
     }
@@ -738,7 +738,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       B2FileInfo info = new B2FileInfo();
       TextBuffer url = new TextBuffer();
@@ -746,8 +746,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       BuildApiUrl("b2_delete_file_version", url);
       // b2_delete_file_version needs the file name as well as the id, so the name is looked up
       // from the id first.
-      Jm("fileName", info.T());
-      Jm("fileId", fileId);
+      AddParam("fileName", info.T());
+      AddParam("fileId", fileId);
       SendTextRequest(url.GetText(), 1, "");
     }
     finally
@@ -803,7 +803,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_download_file_by_id", url);
-    Jm("fileId", fileId);
+    AddParam("fileId", fileId);
     DownloadFile(url.GetText(), authToken.GetText());
   }
 
@@ -816,8 +816,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
-    Jm("accountId", accountInfo.p());
-    Jm("bucketId", bucketId);
+    AddParam("accountId", accountInfo.p());
+    AddParam("bucketId", bucketId);
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/buckets");
@@ -843,9 +843,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_download_authorization", url);
-    Jm("bucketId", allowedBucketId);
-    Jm("fileNamePrefix", allowedPrefix);
-    JJ("validDurationInSeconds", validityDuration); // Must not be 0.
+    AddParam("bucketId", allowedBucketId);
+    AddParam("fileNamePrefix", allowedPrefix);
+    AddParamInt("validDurationInSeconds", validityDuration); // Must not be 0.
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/authorizationToken");
@@ -879,8 +879,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_hide_file", url);
-    Jm("bucketId", bucketId);
-    Jm("fileName", fileName);
+    AddParam("bucketId", bucketId);
+    AddParam("fileName", fileName);
     SendTextRequest(url.GetText(), 1, "");
 
     this.SetPath("/json/fileId");
@@ -894,9 +894,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_keys", url);
-    Jm("accountId", accountInfo.p());
+    AddParam("accountId", accountInfo.p());
     U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
-    JV("startApplicationKeyId", this.keyPagingToken.GetText());
+    AddParamIfSet("startApplicationKeyId", this.keyPagingToken.GetText());
     SendTextRequest(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
@@ -921,8 +921,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_buckets", url);
-    Jm("accountId", accountInfo.p());
-    JV("bucketId", accountInfo.U());
+    AddParam("accountId", accountInfo.p());
+    AddParamIfSet("bucketId", accountInfo.U());
     SendTextRequest(url.GetText(), 1, "");
 
     this.buckets.Clear();
@@ -1071,7 +1071,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       // We are now committed to doing simple file upload.
       TextBuffer uploadUrl = new TextBuffer();
@@ -1079,11 +1079,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       TextBuffer encodedValue = new TextBuffer();
       GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
       encodedValue.AppendUrlEncoded(fileName);
-      this.q("X-Bz-File-Name", encodedValue.GetText());
+      this.AddHeader("X-Bz-File-Name", encodedValue.GetText());
       base.er(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
 
       // Set source last modified time from client modified time.
-      JY("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
+      AddHeaderIfSet("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
 
       FileInfoEntry entry = null;
       for (int i = 0; i < metadata.Count; i++) 
@@ -1096,7 +1096,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
         // is.
         encodedValue.AppendUrlEncoded(entry.v());
-        this.q(rdf.GetText(), encodedValue.GetText());
+        this.AddHeader(rdf.GetText(), encodedValue.GetText());
       }
 
       // This is 2 so that a rejected upload token is reported as 702 instead of clearing the main
@@ -1123,12 +1123,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       TextBuffer uploadUrl = new TextBuffer();
       TextBuffer uploadAuthToken = new TextBuffer();
       GetUploadUrl(multipartFileId, true, uploadUrl, uploadAuthToken);
-      base.S("X-Bz-Part-Number", partNumber);
+      base.AddHeaderInt("X-Bz-Part-Number", partNumber);
       authContext = 2;
       UploadSimple(uploadUrl.GetText(), uploadAuthToken.GetText(), false);
     }
@@ -1185,7 +1185,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void DownloadFile(string url, string token) 
   {
     eG(rdf);
-    JY("Range", rdf.GetText());
+    AddHeaderIfSet("Range", rdf.GetText());
     try
     {
       SetDownloadMode(true);
@@ -1231,7 +1231,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_get_file_info", url);
-    Jm("fileId", fileId);
+    AddParam("fileId", fileId);
     SendTextRequest(url.GetText(), 1, "");
     this.ParseFileEntry("/json", info);
   }
@@ -1252,20 +1252,20 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       namePrefix.Set(accountInfo.x());
     }
 
-    Jm("bucketId", bucketId);
+    AddParam("bucketId", bucketId);
     // b2_list_unfinished_large_files names this parameter "namePrefix", while the other two list
     // calls use "prefix".
-    JV(mode == 1 ? "namePrefix" : "prefix", namePrefix.GetText());
+    AddParamIfSet(mode == 1 ? "namePrefix" : "prefix", namePrefix.GetText());
     switch (mode) 
     {
       case 0:
       {
         BuildApiUrl("b2_list_file_names", url);
-        JV("delimiter", delimiter.GetText());
+        AddParamIfSet("delimiter", delimiter.GetText());
         U(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
-          Jm("startFileName", this.fileListToken.GetText());
+          AddParam("startFileName", this.fileListToken.GetText());
         }
         break;
       }
@@ -1274,14 +1274,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         BuildApiUrl("b2_list_unfinished_large_files", url);
         if (continuing)
         {
-          Jm("startFileId", this.fileListToken.GetText());
+          AddParam("startFileId", this.fileListToken.GetText());
         }     
         break;
       }
       case 2:
       {
         BuildApiUrl("b2_list_file_versions", url);
-        JV("delimiter", delimiter.GetText());
+        AddParamIfSet("delimiter", delimiter.GetText());
         U(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
@@ -1291,7 +1291,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // file id, as built after the previous page. startFileId is added only when both parts
           // are present.
           J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
-          Jm("startFileName", tokenParts.Get(0));
+          AddParam("startFileName", tokenParts.Get(0));
           e(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
         }
         break;
@@ -1363,11 +1363,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     BuildApiUrl("b2_list_file_versions", url);
     do
     {
-      Jm("bucketId", bucketId);
-      JJ("maxFileCount", 10000);
-      Jm("prefix", fileName);
-      JV("startFileName", startFileName.GetText());
-      JV("startFileId", startFileId.GetText());
+      AddParam("bucketId", bucketId);
+      AddParamInt("maxFileCount", 10000);
+      AddParam("prefix", fileName);
+      AddParamIfSet("startFileName", startFileName.GetText());
+      AddParamIfSet("startFileId", startFileId.GetText());
       SendTextRequest(url.GetText(), 1, "");
 
       this.SetPath("/json/files");
@@ -1401,7 +1401,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_parts", url);
-    Jm("fileId", fileId);
+    AddParam("fileId", fileId);
     U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
     U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
@@ -1705,7 +1705,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void GetUploadUrl(string id, bool forPart, TextBuffer uploadUrl, TextBuffer uploadAuthToken) 
   {
     BuildApiUrl(forPart ? "b2_get_upload_part_url" : "b2_get_upload_url", uploadUrl);
-    Jm(forPart ? "fileId" : "bucketId", id);
+    AddParam(forPart ? "fileId" : "bucketId", id);
     SendTextRequest(uploadUrl.GetText(), 1, "");
 
     this.SetPath("/json/uploadUrl");
@@ -1723,7 +1723,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     try 
     {
       base.N = true;
-      this.mR();
+      this.ClearParams();
 
       // Check for an existing resumable upload state string.
       bool resuming = this.largeFileId.Length() > 0;
@@ -1799,7 +1799,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       eS(length); // HTTP body length.
       this.ComputeSha1(sourcePath.GetText(), null, rdf);
-      this.q("X-Bz-Content-Sha1", rdf.GetText());
+      this.AddHeader("X-Bz-Content-Sha1", rdf.GetText());
       base.Nj(uploadAuthToken);
       // An upload with no body still goes out as a POST with an empty body.
       bool hasBody = eh(sourcePath.GetText());
@@ -1863,8 +1863,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     authContext = 3;
     base.Nj(this.partUploadAuthToken.GetText());
-    base.S("X-Bz-Part-Number", nextPartNumber);
-    this.q("X-Bz-Content-Sha1", sha1);
+    base.AddHeaderInt("X-Bz-Part-Number", nextPartNumber);
+    this.AddHeader("X-Bz-Content-Sha1", sha1);
     SendRequestBody(partUploadUrl.GetText(), 2, part.ToArray(), part.Length(), true);
     // rct counts the bytes already sent. UploadLargeFile compares it with the total size and sends
     // no parts once it has reached that size, which lets a resumed upload skip straight to
@@ -1888,7 +1888,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     for (int i = 0; i < extraParams.Count; i++) 
     {
       NameValuePair param = (NameValuePair)extraParams[i];
-      Jm(param.GetName(), param.GetValue());
+      AddParam(param.GetName(), param.GetValue());
     }
 
     // Re-create the URL with the query string pairs taken into the parameter list.
@@ -1922,12 +1922,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         {
           continue;
         }
-        Jm(name.GetText(), value.GetText());
+        AddParam(name.GetText(), value.GetText());
       }
     }
-    for (int i = 0; i < rda.Count; i++) 
+    for (int i = 0; i < pendingParams.Count; i++) 
     {
-      NameValuePair pair = (NameValuePair)rda[i];
+      NameValuePair pair = (NameValuePair)pendingParams[i];
       result.Append(i > 0 ? '&' : '?');
       result.AppendUrlEncoded(pair.GetName());
       result.Append('=');
@@ -1957,7 +1957,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
         line.RemoveStart(colon + 1);
         line.Trim();
         header.SetValue(line.GetText());
-        rcz.Add(header);
+        pendingHeaders.Add(header);
       }
       else if (header != null) // Value continued over multiple lines.
       {
@@ -1973,9 +1973,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   {
     TextBuffer headers = new TextBuffer();
     NameValuePair header = null;
-    for (int i = 0; i < rcz.Count; i++) 
+    for (int i = 0; i < pendingHeaders.Count; i++) 
     {
-      header = (NameValuePair)rcz[i];
+      header = (NameValuePair)pendingHeaders[i];
       headers.Append(header.GetName());
       headers.Append(": ");
       headers.Append(header.GetValue());
@@ -2012,7 +2012,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     { 
       // Inside a multi-request operation (N set), this step is left to the operation's own finally
       // block.
-      if (!base.N) this.mR();
+      if (!base.N) this.ClearParams();
       this.mS();
       ResetRequestState();
     }
@@ -2027,8 +2027,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     authContext = 0;
     if (retryingPart)
     {
-      rcz.Clear();
-      rda.Clear();
+      pendingHeaders.Clear();
+      pendingParams.Clear();
     }
     else base.ResetRequestState();
     base.QQ("");

@@ -77,7 +77,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     itemUrl.Clear();
     endpoint.Set("https://graph.microsoft.com");
     groupId.Clear();
-    rda.Clear();
+    pendingParams.Clear();
     nextLink.Clear();
     relativePath.Clear();
     remoteId.Clear();
@@ -527,7 +527,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         else url.Set("/me/drives");
         break;
       }
-      if (maxResults > 0) JJ("$top", maxResults);
+      if (maxResults > 0) AddParamInt("$top", maxResults);
     }
     SendTextRequest(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
@@ -886,8 +886,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     StringList ids = new StringList();
     url.Set("/sites");
     if (siteId.Length() > 0) url.AppendFormat("/%s/sites", siteId.GetText());
-    else Jm("search", "");
-    Jm("$select", "id");
+    else AddParam("search", "");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
@@ -912,7 +912,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     StringList ids = new StringList();
     if (userId.Length() > 0) url.Format("/users/%s/memberOf", userId.GetText());
     else url.Set("/me/memberOf");
-    Jm("$select", "id");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/value");
     int count = base.ChildCount();
@@ -941,7 +941,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     switch (mode) {
       case 0:
       if (deltaToken.EqualsText("latest")) {
-        Jm("token", "latest");
+        AddParam("token", "latest");
         this.deltaToken.Clear();
       }
       if (this.deltaToken.Length() > 0) {
@@ -983,7 +983,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       break;
     }
 
-    if (! isNextLink && maxResults > 0) JJ("$top", maxResults);
+    if (! isNextLink && maxResults > 0) AddParamInt("$top", maxResults);
     absoluteUrl = skipQueryParams = isNextLink;
     SendTextRequest(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
@@ -1169,7 +1169,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     BuildDriveUrl(url);
     url.Append("/root");
-    Jm("$select", "id");
+    AddParam("$select", "id");
     SendTextRequest(url.GetText(), 1, "");
     SetPath("/json/id");
     id.Set(base.NodeText());
@@ -1197,7 +1197,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     try {
       savedContentType.Set(ig());
       savedHeaders.Set(GetOtherHeaders());
-      mR();
+      ClearParams();
       base.N = true;
       // Zero-byte files go through a single PUT to /content, because the upload session path needs
       // at least one byte range.
@@ -1205,7 +1205,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         TextBuffer url = new TextBuffer();
         BuildSelectedItemUrl("content", item.pv(), url);
         UpdateConflictBehavior();
-        Jm("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
+        AddParam("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
         er("application/octet-stream");
         try {
           eS(0L);
@@ -1357,7 +1357,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     int queryStart;
     for (int i = 0; i < this.queryParams.Count; i++) {
       NameValuePair param = (NameValuePair)this.queryParams[i];
-      Jm(param.GetName(), param.GetValue());
+      AddParam(param.GetName(), param.GetValue());
     }
 
     queryStart = url.IndexOf('?');
@@ -1387,13 +1387,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
           }
         }
 
-        Jm(name.GetText(), value.GetText());
+        AddParam(name.GetText(), value.GetText());
         index++;
       }
     }
 
-    for (int i = 0; i < this.rda.Count; i++) {
-      NameValuePair param = (NameValuePair)this.rda[i];
+    for (int i = 0; i < this.pendingParams.Count; i++) {
+      NameValuePair param = (NameValuePair)this.pendingParams[i];
       url.Append(i > 0 ? '&' : '?');
       url.AppendUrlEncoded(param.GetName());
       url.Append('=');
@@ -1429,7 +1429,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         base.SetAccessToken(savedToken.GetText());
       }
 
-      if (! base.N) mR();
+      if (! base.N) ClearParams();
       mS();
       ResetFlags();
     }

@@ -516,7 +516,7 @@ namespace CloudStorage {
         WriteRaw("size", path.GetText());
       }
       HeaderWriter.EndObject();
-      Jm("arg", HeaderWriter.GetOutput());
+      AddParam("arg", HeaderWriter.GetOutput());
       if (isFolder) {
         DownloadFrom("https://content.dropboxapi.com/2/files/download_zip", false);
       }
@@ -556,7 +556,7 @@ namespace CloudStorage {
     public void LoadAccountAndSpace() {
       try {
         N = true;
-        mR();
+        ClearParams();
         account.x();
         omitContentType = true;
         SendTextRequest("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
@@ -1383,7 +1383,7 @@ namespace CloudStorage {
       try {
         contentType.Set(ig());
         headers.Set(GetOtherHeaders());
-        mR();
+        ClearParams();
         er("application/octet-stream");
         N = true;
         var args = new TextBuffer();
@@ -1394,13 +1394,13 @@ namespace CloudStorage {
           Qy(0);
           q(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.GetText());
+          AddParam("arg", args.GetText());
           SendTextRequest("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
           uploadSessionId.Clear();
         }
         else {
           BuildUploadArgs(path, mode, length, args);
-          Jm("arg", args.GetText());
+          AddParam("arg", args.GetText());
           UploadSimple(length, tempFile.GetText());
         }
       }
@@ -1441,7 +1441,7 @@ namespace CloudStorage {
       if (!starting) {
         var args = new TextBuffer();
         args.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), transferOffset);
-        Jm("arg", args.GetText());
+        AddParam("arg", args.GetText());
       }
       SendRequestContent(starting ? "https://content.dropboxapi.com/2/files/upload_session/start" : "https://content.dropboxapi.com/2/files/upload_session/append_v2", 2, chunk.ToArray(), chunk.Length(), starting);
       if (starting) {
@@ -1462,7 +1462,7 @@ namespace CloudStorage {
       var index = 0;
       while (index < requestHeaders.Count) {
         var header = (NameValuePair)requestHeaders[index];
-        Jm(header.GetName(), header.GetValue());
+        AddParam(header.GetName(), header.GetValue());
         index++;
       }
       // Query parameters already in the URL are split out and re-added as parameters, so the query
@@ -1488,11 +1488,11 @@ namespace CloudStorage {
           }
           else continue;
 
-          Jm(name.GetText(), value.GetText());
+          AddParam(name.GetText(), value.GetText());
         }
       }
-      for (var parameter = 0; parameter < rda.Count; parameter++) {
-        var pair = (NameValuePair)rda[parameter];
+      for (var parameter = 0; parameter < pendingParams.Count; parameter++) {
+        var pair = (NameValuePair)pendingParams[parameter];
         result.Append((parameter > 0 ? '&' : '?'));
         result.AppendUrlEncoded(pair.GetName());
         result.Append('=');
@@ -1538,7 +1538,7 @@ namespace CloudStorage {
         }
         // Request state is reset after each call unless N is set. LoadAccountAndSpace and
         // UploadResource set N so that their several calls share state.
-        if (!this.N) mR();
+        if (!this.N) ClearParams();
 
         mS();
         // The per-request omit flags never carry over to the next request.

@@ -11,7 +11,7 @@ namespace CloudStorage {
 	/// or local file) and the download target.</summary>
 	internal abstract partial class GlacierRequestBase {
 		private static readonly string[] Methods = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" };
-		protected internal ObjectList rda = new ObjectList();
+		protected internal ObjectList pendingParams = new ObjectList();
 		protected internal TextBuffer rdf = new TextBuffer();
 		protected internal long transferOffset;
 		protected internal bool rcr;
@@ -33,12 +33,12 @@ namespace CloudStorage {
 		protected internal int E = -1;
 		protected internal bool rde;
 		/// <summary>Request headers of the next request (name, value).</summary>
-		protected internal ObjectList rcz = new ObjectList();
-		public void q(string name, string value) { rcz.Add(new NameValuePair(name, value)); }
-		public void JY(string name, string value) { if (!string.IsNullOrEmpty(value)) q(name, value); }
-		public void S(string name, int value) { q(name, value.ToString()); }
-		public void U(bool send, string name, int value) { if (send) JJ(name, value); }
-		public void e(bool send, string name, string value) { if (send) Jm(name, value); }
+		protected internal ObjectList pendingHeaders = new ObjectList();
+		public void AddHeader(string name, string value) { pendingHeaders.Add(new NameValuePair(name, value)); }
+		public void AddHeaderIfSet(string name, string value) { if (!string.IsNullOrEmpty(value)) AddHeader(name, value); }
+		public void AddHeaderInt(string name, int value) { AddHeader(name, value.ToString()); }
+		public void U(bool send, string name, int value) { if (send) AddParamInt(name, value); }
+		public void e(bool send, string name, string value) { if (send) AddParam(name, value); }
 		/// <summary>The explicit Authorization value ("" clears it).</summary>
 		public void NB(string value) { SetAuthorization(value); }
 		/// <summary>The digest (algorithm "sha1", "md5", "sha256") of the file at path, else of data, else of
@@ -148,15 +148,15 @@ namespace CloudStorage {
 		public void VE(int seconds) { SetTimeoutSeconds(seconds); }
 
 		// ---- parameters of the next request ----
-		public void Jm(string name, string value) { rda.Add(new NameValuePair(name, value)); }
-		public void JV(string name, string value) { if (!string.IsNullOrEmpty(value)) Jm(name, value); }
-		public void JJ(string name, int value) { Jm(name, value.ToString()); }
-		public void Jo(string name, long value) { Jm(name, value.ToString()); }
-		public bool JX(ObjectList list, string name) {
+		public void AddParam(string name, string value) { pendingParams.Add(new NameValuePair(name, value)); }
+		public void AddParamIfSet(string name, string value) { if (!string.IsNullOrEmpty(value)) AddParam(name, value); }
+		public void AddParamInt(string name, int value) { AddParam(name, value.ToString()); }
+		public void AddParamLong(string name, long value) { AddParam(name, value.ToString()); }
+		public bool HasParam(ObjectList list, string name) {
 			for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) return true;
 			return false;
 		}
-		public void mR() { rda.Clear(); }
+		public void ClearParams() { pendingParams.Clear(); }
 		public void mS() { postData = StringUtil.pkc; }
 
 		// ---- checks and text helpers ----
@@ -254,8 +254,8 @@ namespace CloudStorage {
 		/// <summary>Adds the gathered parameters to url and sends.</summary>
 		protected internal virtual void WriteBody(string url, int method, byte[] data, int length, bool finish) {
 			StringBuilder full = new StringBuilder(url);
-			for (int i = 0; i < rda.Count; i++) {
-				NameValuePair p = (NameValuePair)rda[i];
+			for (int i = 0; i < pendingParams.Count; i++) {
+				NameValuePair p = (NameValuePair)pendingParams[i];
 				full.Append(i == 0 && url.IndexOf('?') < 0 ? '?' : '&').Append(TextFormat.UrlEncode(p.GetName())).Append('=').Append(TextFormat.UrlEncode(p.GetValue()));
 			}
 			try {
@@ -263,7 +263,7 @@ namespace CloudStorage {
 				C(data, 0, length);
 				D(method, finish);
 			} finally {
-				if (!N) mR();
+				if (!N) ClearParams();
 				mS();
 				ResetFlags();
 			}
@@ -333,7 +333,7 @@ namespace CloudStorage {
 		/// <summary>Ends a request (the name some clients override; EndWrite is the other).</summary>
 		protected internal virtual void ResetFlags() { ResetRequestFlags(); }
 		protected internal virtual void ResetRequestFlags() { ResetRequestState(); }
-		protected internal virtual void ResetRequestState() { rcz.Clear(); EndWrite(); }
+		protected internal virtual void ResetRequestState() { pendingHeaders.Clear(); EndWrite(); }
 
 		/// <summary>An error answer's body: the service's own message when it gave one.</summary>
 		protected internal virtual void ThrowRemoteException(TextBuffer response) { ThrowXmlError(response); }

@@ -55,7 +55,7 @@ namespace CloudStorage {
 		/// <summary>Starts an XML request body.</summary>
 		public void b() { rdo.Start(); }
 		public void v(string name, string value) { rdo.Element(name, value); }
-		public void Z(string header, long value) { q(header, value.ToString()); }
+		public void Z(string header, long value) { AddHeader(header, value.ToString()); }
 		public long o(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
 		/// <summary>A new block id (unique within the upload).</summary>
 		public void er(TextBuffer blockId) { blockId.SetText(Guid.NewGuid().ToString("N")); }

@@ -126,7 +126,7 @@ namespace CloudStorage {
 			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("DELETE", path, url);
-			Jm("recursive", recursiveDelete ? "true" : "false");
+			AddParam("recursive", recursiveDelete ? "true" : "false");
 			SendTextRequest(url.GetText(), 6, ""); // DELETE
 		}
 		public void OpenFile(string filePath) {
@@ -188,7 +188,7 @@ namespace CloudStorage {
 			TextBuffer url;
 			url = new TextBuffer();
 			BuildUrl("CONCAT", target.GetText(), url);
-			Jm("sources", rdf.GetText());
+			AddParam("sources", rdf.GetText());
 			SendTextRequest(url.GetText(), 2, ""); // POST
 		}
 		public void ListStatus(string path) {
@@ -203,7 +203,7 @@ namespace CloudStorage {
 			NormalizePath(dirPath, rdf);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("MKDIRS", rdf.GetText(), url);
-			JV("permission", this.createPermission.GetText());
+			AddParamIfSet("permission", this.createPermission.GetText());
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 			return rdf.GetText();
@@ -213,7 +213,7 @@ namespace CloudStorage {
 			this.RequireValue(toPath, "ToPath must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("RENAME", fromPath, url);
-			Jm("destination", toPath);
+			AddParam("destination", toPath);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
 		}
@@ -223,7 +223,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETREPLICATION", filePath, url);
 			if (replication > 0) {
-				JJ("replication", replication);
+				AddParamInt("replication", replication);
 			}
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
@@ -233,15 +233,15 @@ namespace CloudStorage {
 			if (GetLength(owner) == 0 && GetLength(group) == 0) return; // no change
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETOWNER", path, url);
-			JV("owner", owner);
-			JV("group", group);
+			AddParamIfSet("owner", owner);
+			AddParamIfSet("group", group);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetPermission(string path, string permission) {
 			this.RequireValue(path, "Path must be specified when calling this method.", true);
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETPERMISSION", path, url);
-			JV("permission", permission);
+			AddParamIfSet("permission", permission);
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
 		public void SetTimes(string path, long modificationTime, long accessTime) {
@@ -250,10 +250,10 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer();
 			BuildUrl("SETTIMES", path, url);
 			if (modificationTime >= 0L) {
-				Jo("modificationtime", modificationTime);
+				AddParamLong("modificationtime", modificationTime);
 			}
 			if (accessTime >= 0L) {
-				Jo("accesstime", accessTime);
+				AddParamLong("accesstime", accessTime);
 			}
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 		}
@@ -262,7 +262,7 @@ namespace CloudStorage {
 			if (newSize < 0L) throw new ServiceException(202, "NewSize must be greater than or equal to 0.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl("TRUNCATE", filePath, url);
-			Jo("newlength", newSize);
+			AddParamLong("newlength", newSize);
 			SendTextRequest(url.GetText(), 2, ""); // POST
 			this.SetPath("/json/boolean");
 			return IsTrue();
@@ -280,7 +280,7 @@ namespace CloudStorage {
 			if (Y("/", path, 1) != 0) url.Append('/');
 			url.AppendUrlEncoded(encodedPath.GetText());
 			url.Replace("%2F", "/");
-			Jm("op", op);
+			AddParam("op", op);
 		}
 		private void NormalizePath(string path, TextBuffer result) {
 			result.Clear();
@@ -297,8 +297,8 @@ namespace CloudStorage {
 				TextBuffer url = new TextBuffer();
 				BuildUrl("OPEN", filePath, url);
 				SetDownloadMode(true);
-				if (transferOffset > 0L) Jo("offset", transferOffset);
-				if (readLength > -1L) Jo("length", readLength);
+				if (transferOffset > 0L) AddParamLong("offset", transferOffset);
+				if (readLength > -1L) AddParamLong("length", readLength);
 				SetFollowRedirects(true);
 				Qy(1);
 				this.SendTextRequest(url.GetText(), 1, "", false); // GET
@@ -454,10 +454,10 @@ namespace CloudStorage {
 			if (Compare(op, "CREATE") == 0) method = 5; else if (Compare(op, "OPEN") == 0) method = 1;
 			BuildUrl(op, path, location);
 			if (Compare(op, "CREATE") == 0) {
-				Jm("overwrite", this.rcr ? "true" : "false");
-				JV("permission", this.createPermission.GetText());
+				AddParam("overwrite", this.rcr ? "true" : "false");
+				AddParamIfSet("permission", this.createPermission.GetText());
 			}
-			Jm("noredirect", "true");
+			AddParam("noredirect", "true");
 			SendTextRequest(location.GetText(), method, "");
 			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
@@ -475,7 +475,7 @@ namespace CloudStorage {
 			try {
 				this.N = true;
 				TextBuffer location = new TextBuffer();
-				this.mR();
+				this.ClearParams();
 				GetWriteLocation(path, append ? "APPEND" : "CREATE", location);
 				bool useFile = eh(tempPath.GetText());
 				int method = (append ? 2 : 5);
@@ -528,7 +528,7 @@ namespace CloudStorage {
 			int i = 0;
 			while (i < customParams.Count) {
 				NameValuePair param = (NameValuePair) customParams[i];
-				if (!skipExisting || !JX(rda, param.GetName())) Jm(param.GetName(), param.GetValue());
+				if (!skipExisting || !HasParam(pendingParams, param.GetName())) AddParam(param.GetName(), param.GetValue());
 				i++;
 			}
 		}
@@ -537,7 +537,7 @@ namespace CloudStorage {
 			result.Trim();
 			if (this.redirected) return; // Redirected to DataNode URL, rather than NameNode.
 			if (authMechanism == 1 && this.userName.Length() > 0) {
-				this.Jm("user.name", this.userName.GetText());
+				this.AddParam("user.name", this.userName.GetText());
 			}
 			this.AddCustomParams(false);
 			int queryStart = result.IndexOf('?');
@@ -560,12 +560,12 @@ namespace CloudStorage {
 						value.Set(name.SubstringFrom(separator + 1));
 						name.KeepRange(0, separator);
 					} else value.Clear();
-					Jm(name.GetText(), value.GetText());
+					AddParam(name.GetText(), value.GetText());
 					i++;
 				}
 			}
-			for (int j = 0; j < rda.Count; j++) {
-				NameValuePair param = (NameValuePair) rda[j];
+			for (int j = 0; j < pendingParams.Count; j++) {
+				NameValuePair param = (NameValuePair) pendingParams[j];
 				result.Append(j > 0 ? '&' : '?');
 				result.AppendUrlEncoded(param.GetName());
 				result.Append('=');
@@ -583,7 +583,7 @@ namespace CloudStorage {
 				D(method, finish);
 			}
 			finally {
-				if (!this.N) mR();
+				if (!this.N) ClearParams();
 				this.mS();
 				EndWrite();
 			}
