@@ -278,11 +278,11 @@ namespace CloudStorage {
 		}
 
 		public string GetRange () {
-			return R.GetText ();
+			return byteRange.GetText ();
 		}
 
 		public void SetRange (string value) {
-			R.Set (value);
+			byteRange.Set (value);
 		}
 
 		public string GetSharedAccessSignature () {
@@ -500,7 +500,7 @@ namespace CloudStorage {
 		}
 
 		public void AddQueryParameter (string name, string value) {
-			this.Aj (this.queryParameters, name, value, false);
+			this.SetNameValue (this.queryParameters, name, value, false);
 		}
 
 		public void AppendBlock (string appendBlob) {
@@ -516,7 +516,7 @@ namespace CloudStorage {
 
 		public void FlushLogs () {
 			oauth.FetchAccessToken (true);
-			base.Nj (oauth.GetAccessToken ());
+			base.SetAuthToken (oauth.GetAccessToken ());
 		}
 
 		/// <summary>
@@ -533,8 +533,8 @@ namespace CloudStorage {
 			this.BuildUrl (container.GetText (), pageBlob, url);
 			AddParam ("comp", "page");
 			this.AddHeader ("x-ms-page-write", "clear");
-			rdf.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
-			this.AddHeader ("x-ms-range", rdf.GetText ());
+			scratchText.Format ("bytes=%lld-%lld", new object[] { byteOffset, end});
+			this.AddHeader ("x-ms-range", scratchText.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
@@ -578,16 +578,16 @@ namespace CloudStorage {
 
 			// DestContainer, when given, overrides the Container property for the destination
 			// only. The source still uses Container.
-			rdf.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
-			rdf.Trim ();
-			this.BuildUrl (rdf.GetText (), destBlob, url);
+			scratchText.Set (GetLength (destContainer) > 0 ? destContainer : container.GetText ());
+			scratchText.Trim ();
+			this.BuildUrl (scratchText.GetText (), destBlob, url);
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (sendMetadataOnCopy) {
 				this.AddMetadataHeaders (metadata);
 			}
 			// Same overwrite rule as CreateBlob: without rcr, an existing destination makes the
 			// copy fail.
-			if (! rcr) {
+			if (! overwriteAllowed) {
 				this.AddHeader ("If-None-Match", "*");
 			} else {
 				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
@@ -610,8 +610,8 @@ namespace CloudStorage {
 			if (blobType == 1 && (pageBlobSize < 0 || pageBlobSize % 512 != 0)) throw new ServiceException (202, "When creating a page blob, PageBlobSize must be greater than or equal to 0, and a multiple of 512.");
 			long dataSize = 0L;
 			if (blobType == 0) {
-				this.my ();
-				dataSize = eI (blobData);
+				this.ForgetUploadFile ();
+				dataSize = GetUploadSize (blobData);
 				// When SimpleUploadLimit is -1, block upload is disabled. Everything then goes in
 				// one request, so anything above 5368709120 bytes (5 GB) is refused before any
 				// request is made.
@@ -632,8 +632,8 @@ namespace CloudStorage {
 			}
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
-			BlobTypeToString (blobType, rdf);
-			this.AddHeader ("x-ms-blob-type", rdf.GetText ());
+			BlobTypeToString (blobType, scratchText);
+			this.AddHeader ("x-ms-blob-type", scratchText.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (blobType == 1) {
 				base.Z ("x-ms-blob-content-length", pageBlobSize);
@@ -644,7 +644,7 @@ namespace CloudStorage {
 			}
 			// Without rcr, If-None-Match "*" makes the create fail when the blob already exists.
 			// With rcr, overwriting is allowed, conditioned on IfMatch when it is set.
-			if (! rcr) {
+			if (! overwriteAllowed) {
 				this.AddHeader ("If-None-Match", "*");
 			} else {
 				AddHeaderIfSet ("If-Match", ifMatch.GetText ());
@@ -735,7 +735,7 @@ namespace CloudStorage {
 			AddParamIfSet ("snapshot", this.snapshot.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
-			eG (range);
+			FormatRangeHeader (range);
 			AddHeaderIfSet ("x-ms-range", range.GetText ());
 
 			try {
@@ -827,7 +827,7 @@ namespace CloudStorage {
 				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 			}
 
-			rdf.Clear ();
+			scratchText.Clear ();
 			try {
 				TextBuffer resource = new TextBuffer ();
 				AddParam ("sv", apiVersion.GetText ());
@@ -855,17 +855,17 @@ namespace CloudStorage {
 				// se and the others set above cannot be overridden before signing.
 				this.AddCustomQueryParameters (true);
 				signer.W (account.GetText (), accessKey.GetText ());
-				signer.AB ("blob", resource.GetText (), pendingParams, rdf);
-				AddParam ("sig", rdf.GetText ());
+				signer.AB ("blob", resource.GetText (), pendingParams, scratchText);
+				AddParam ("sig", scratchText.GetText ());
 				this.BuildUrl (container.GetText (), blob, resource);
-				BuildRequestUrl (resource.GetText (), rdf);
+				BuildRequestUrl (resource.GetText (), scratchText);
 			} finally {
 				// Reset runs even when signing fails, so the parameters added here do not carry
 				// into the next request.
 				ResetRequest ();
 			}
 
-			return rdf.GetText ();
+			return scratchText.GetText ();
 		}
 
 		public void ReservedOperation (string name, string value) {
@@ -886,8 +886,8 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			AddParam ("comp", "lease");
-			LeaseActionToString (leaseAction, rdf);
-			this.AddHeader ("x-ms-lease-action", rdf.GetText ());
+			LeaseActionToString (leaseAction, scratchText);
+			this.AddHeader ("x-ms-lease-action", scratchText.GetText ());
 			if (GetLength (blob) == 0) {
 				AddParam ("restype", "container");
 			} else {
@@ -940,7 +940,7 @@ namespace CloudStorage {
 			AddParamIfSet ("marker", blobMarker.GetText ());
 			AddParamIfSet ("prefix", prefix.GetText ());
 			AddParamIfSet ("delimiter", delimiter.GetText ());
-			U ((this.maxResults > 0), "maxresults", this.maxResults);
+			AddParamIntIf ((this.maxResults > 0), "maxresults", this.maxResults);
 			StringList include = new StringList ();
 			if (includeSoftDeleted) {
 				include.Add ("deleted");
@@ -955,10 +955,10 @@ namespace CloudStorage {
 				include.Add ("uncommittedblobs");
 			}
 
-			this.T (include, ",", rdf);
-			AddParamIfSet ("include", rdf.GetText ());
+			this.T (include, ",", scratchText);
+			AddParamIfSet ("include", scratchText.GetText ());
 			SendTextRequest (url.GetText (), 1, "");
-			if (! base.m || blobMarker.Length () == 0) {
+			if (! base.AccumulatePages || blobMarker.Length () == 0) {
 				blobs.Clear ();
 			}
 			// The prefix list gathers across pages only when StorePrefixList is set and a marker
@@ -984,8 +984,8 @@ namespace CloudStorage {
 			if (this.snapshot.Length () > 0) {
 				AddParam ("snapshot", this.snapshot.GetText ());
 			} else {
-				BlockListTypeToString (blockListType, true, rdf);
-				AddParam ("blocklisttype", rdf.GetText ());
+				BlockListTypeToString (blockListType, true, scratchText);
+				AddParam ("blocklisttype", scratchText.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -998,11 +998,11 @@ namespace CloudStorage {
 			AddParam ("comp", "list");
 			AddParamIfSet ("marker", containerMarker.GetText ());
 			AddParamIfSet ("prefix", prefix.GetText ());
-			U ((this.maxResults > 0), "maxresults", this.maxResults);
-			e (listWithMetadata, "include", "metadata");
+			AddParamIntIf ((this.maxResults > 0), "maxresults", this.maxResults);
+			AddParamIf (listWithMetadata, "include", "metadata");
 			SendTextRequest (url.GetText (), 1, "");
 			// Same paging rule as ListBlobs, using ContainerMarker.
-			if (! base.m || containerMarker.Length () == 0) {
+			if (! base.AccumulatePages || containerMarker.Length () == 0) {
 				containers.Clear ();
 			}
 
@@ -1023,10 +1023,10 @@ namespace CloudStorage {
 			AddParamIfSet ("prevsnapshot", previousSnapshot.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
-			if (R.Length () > 0) {
-				rdf.Set ("bytes=");
-				rdf.Append (R.GetText ());
-				AddHeaderIfSet ("x-ms-range", rdf.GetText ());
+			if (byteRange.Length () > 0) {
+				scratchText.Set ("bytes=");
+				scratchText.Append (byteRange.GetText ());
+				AddHeaderIfSet ("x-ms-range", scratchText.GetText ());
 			}
 
 			SendTextRequest (url.GetText (), 1, "");
@@ -1037,8 +1037,8 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.RequireValue (blockBlob, "BlockBlob must be specified when calling this method.", true);
 			RequireValue (blockId, "BlockId must be specified when calling this method.");
-			PutBlock (blockBlob, blockId, rdf, null);
-			return rdf.GetText ();
+			PutBlock (blockBlob, blockId, scratchText, null);
+			return scratchText.GetText ();
 		}
 
 		/// <summary>
@@ -1122,8 +1122,8 @@ namespace CloudStorage {
 					// written. PutBlock and ParseBlocks use the same setting, so Ids match in both
 					// directions.
 					if (this.encodeBlockIds) {
-						block.C (rdf);
-						base.v (elementName.GetText (), rdf.GetText ());
+						block.C (scratchText);
+						base.v (elementName.GetText (), scratchText.GetText ());
 					} else {
 						base.v (elementName.GetText (), block.p ());
 					}
@@ -1142,15 +1142,15 @@ namespace CloudStorage {
 			CheckContainer ();
 			this.RequireValue (pageBlob, "PageBlob must be specified when calling this method.", true);
 			if (writeOffset < 0 || writeOffset % 512 != 0) throw new ServiceException (202, "WriteOffset must be greater than or equal to 0, and a multiple of 512.");
-			this.my ();
-			long dataSize = eI (blobData);
+			this.ForgetUploadFile ();
+			long dataSize = GetUploadSize (blobData);
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), pageBlob, url);
 			AddParam ("comp", "page");
 			this.AddHeader ("x-ms-page-write", "update");
 			// The range end is inclusive, so 1024 bytes written at offset 0 give bytes=0-1023.
-			rdf.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
-			this.AddHeader ("x-ms-range", rdf.GetText ());
+			scratchText.Format ("bytes=%lld-%lld", new object[] { writeOffset, writeOffset + dataSize - 1});
+			this.AddHeader ("x-ms-range", scratchText.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 
@@ -1163,7 +1163,7 @@ namespace CloudStorage {
 		/// </summary>
 		public void SendRequest (string httpMethod, string blob, string body) {
 			if (container.Length () == 0 && GetLength (blob) > 0) throw new ServiceException (202, "The Container property must be set if Blob is non-empty.");
-			int method = Y (httpMethod, 1);
+			int method = GetMethodCode (httpMethod, 1);
 			if (method != 1 && method != 3 && method != 2 && method != 5 && ! (method == 6)) throw new ServiceException (202, "HttpMethod must be GET, HEAD, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
@@ -1173,14 +1173,14 @@ namespace CloudStorage {
 
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
-			H (false, - 1L, false);
+			PrepareRequest (false, - 1L, false);
 
 			this.SendTextRequest (url.GetText (), method, body, false);
 			this.StoreResponseBody (blobData, false);
 			if (base.n ()) {
 				TextBuffer response = new TextBuffer ();
-				eb (response);
-				PV (response);
+				ReadBodyText (response);
+				OnResponseText (response);
 			}
 		}
 
@@ -1264,7 +1264,7 @@ namespace CloudStorage {
 			TextBuffer url = new TextBuffer ();
 			this.BuildUrl (container.GetText (), blob, url);
 			// An empty blob name targets the container's metadata instead of a blob's.
-			e (GetLength (blob) == 0, "restype", "container");
+			AddParamIf (GetLength (blob) == 0, "restype", "container");
 			AddParam ("comp", "metadata");
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 
@@ -1293,8 +1293,8 @@ namespace CloudStorage {
 			}
 
 			if (sequenceNumAction != 0) {
-				this.SequenceNumActionToString (sequenceNumAction, rdf);
-				this.AddHeader ("x-ms-sequence-number-action", rdf.GetText ());
+				this.SequenceNumActionToString (sequenceNumAction, scratchText);
+				this.AddHeader ("x-ms-sequence-number-action", scratchText.GetText ());
 				if (! (sequenceNumAction < 2)) {
 					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
 				}
@@ -1349,15 +1349,15 @@ namespace CloudStorage {
 		private void ParseBlockListString (string blockListString) {
 			if (GetLength (blockListString) == 0) return;
 			StringList items = new StringList ();
-			g (blockListString, blockListSeparator.GetText (), items, false, false, true);
+			SplitText (blockListString, blockListSeparator.GetText (), items, false, false, true);
 			if (items.GetCount () == 0) throw new ServiceException (202, "Malformed block list string.");
 			blocks.Clear ();
 			for (int i = 0; i < items.GetCount (); i ++) {
 				string item = items.Get (i);
 				int blockListType;
-				if (Y ("C:", item, 2) == 0) blockListType = 0;
-				else if (Y ("U:", item, 2) == 0) blockListType = 1;
-				else if (Y ("L:", item, 2) == 0) blockListType = 2;
+				if (CompareStart ("C:", item, 2) == 0) blockListType = 0;
+				else if (CompareStart ("U:", item, 2) == 0) blockListType = 1;
+				else if (CompareStart ("L:", item, 2) == 0) blockListType = 2;
 				else throw new ServiceException (202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
 				if (! (GetLength (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
 				AddBlockToList (ByteArrayHelper.eM (item, 2), blockListType);
@@ -1704,9 +1704,9 @@ namespace CloudStorage {
 					BlockEntry block = new BlockEntry ();
 					e (path, i, "/Name");
 					if (this.encodeBlockIds) {
-						rdf.Set (this.S ());
-						rdf.Base64Decode ();
-						block.p (rdf.GetText ());
+						scratchText.Set (this.S ());
+						scratchText.Base64Decode ();
+						block.p (scratchText.GetText ());
 					} else {
 						block.p (this.S ());
 					}
@@ -1884,20 +1884,20 @@ namespace CloudStorage {
 		/// is deleted in finally even if sending fails.
 		/// </summary>
 		private void UploadData (string url, bool allowTempFile) {
-			this.my ();
+			this.ForgetUploadFile ();
 			TextBuffer tempFile = new TextBuffer ();
 			bool tempFileCreated = false;
-			long dataSize = eI (blobData);
-			if (allowTempFile && (dataSize > 0 || rcy != null) && this.mk ()) {
-				ea (tempFile);
-				AB (tempFile.GetText (), true, blobData, rcy);
+			long dataSize = GetUploadSize (blobData);
+			if (allowTempFile && (dataSize > 0 || CurrentUploadStream != null) && this.EncryptionEnabled ()) {
+				MakeTempFile (tempFile);
+				ApplyEncryption (tempFile.GetText (), true, blobData, CurrentUploadStream);
 				tempFileCreated = true;
-				dataSize = el (tempFile.GetText ());
+				dataSize = GetFileSize (tempFile.GetText ());
 			}
 
-			bool sendBuffer = eh (tempFile.GetText ());
+			bool sendBuffer = SendsBufferedData (tempFile.GetText ());
 			try {
-				eS (dataSize);
+				SetUploadLength (dataSize);
 				if (sendBuffer) {
 					SendRequestBody (url, 5, blobData.ToArray (), blobData.Length (), false);
 				} else {
@@ -1908,8 +1908,8 @@ namespace CloudStorage {
 				}
 
 			} finally {
-				this.mH ();
-				if (tempFileCreated) eM (tempFile.GetText ());
+				this.ClearUploadFile ();
+				if (tempFileCreated) RemoveTempFile (tempFile.GetText ());
 			}
 		}
 
@@ -1933,15 +1933,15 @@ namespace CloudStorage {
 						blocks.Clear ();
 					}
 
-					if ((dataSize > 0 || rcy != null) && this.mk ()) {
-						ea (tempFile);
-						AB (tempFile.GetText (), true, blobData, rcy);
+					if ((dataSize > 0 || CurrentUploadStream != null) && this.EncryptionEnabled ()) {
+						MakeTempFile (tempFile);
+						ApplyEncryption (tempFile.GetText (), true, blobData, CurrentUploadStream);
 						tempFileCreated = true;
-						dataSize = el (tempFile.GetText ());
+						dataSize = GetFileSize (tempFile.GetText ());
 					}
 
 					uploadBlobName.Set (blob);
-					this.q (dataSize, blobData, tempFile.GetText ());
+					this.UploadInFragments (dataSize, blobData, tempFile.GetText ());
 				}
 
 				// The commit inside this upload sends metadata only when SendMetadata is set, the
@@ -1958,7 +1958,7 @@ namespace CloudStorage {
 				sendMetadataOnPutBlockList = oldSendMetadataOnPutBlockList;
 				base.N = false;
 				uploadBlobName.Clear ();
-				if (tempFileCreated) eM (tempFile.GetText ());
+				if (tempFileCreated) RemoveTempFile (tempFile.GetText ());
 				ResetRequest ();
 			}
 		}
@@ -1979,7 +1979,7 @@ namespace CloudStorage {
 			try {
 				TextBuffer blockId = new TextBuffer ();
 				er (blockId);
-				PutBlock (uploadBlobName.GetText (), blockId.GetText (), rdf, buffer);
+				PutBlock (uploadBlobName.GetText (), blockId.GetText (), scratchText, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
 				transferOffset += buffer.Length ();
@@ -2109,18 +2109,18 @@ namespace CloudStorage {
 		private void SetAuthorizationHeader (int method, string url) {
 			if (authorization.Length () == 0) {
 				if (GetLength (oauth.GetAccessToken ()) > 0) {
-					base.Nj (oauth.GetAccessToken ());
+					base.SetAuthToken (oauth.GetAccessToken ());
 				} else {
 					TextBuffer methodName = new TextBuffer ();
 					TextBuffer signature = new TextBuffer ();
 					J (method, methodName);
 					signer.W (account.GetText (), accessKey.GetText ());
 					signer.J (methodName.GetText (), url, pendingParams, pendingHeaders, signature);
-					base.Nj (signature.GetText ());
+					base.SetAuthToken (signature.GetText ());
 				}
 
 			} else {
-				base.Nj (authorization.GetText ());
+				base.SetAuthToken (authorization.GetText ());
 			}
 
 		}
@@ -2151,7 +2151,7 @@ namespace CloudStorage {
 			if (length < 0) length = data.Length;
 			if (oauth.HasAccessToken () && oauth.IsAutomaticRefresh () && authorization.Length () == 0 && accessKey.Length () == 0) {
 				oauth.FetchAccessToken (false);
-				base.Nj (oauth.GetAccessToken ());
+				base.SetAuthToken (oauth.GetAccessToken ());
 			}
 
 			try {
@@ -2173,25 +2173,25 @@ namespace CloudStorage {
 				// incomplete request.
 				SetAuthorizationHeader (method, requestUrl.GetText ());
 				BuildHeaderString ();
-				base.et (requestUrl.GetText ());
-				this.C (data, 0, length);
-				D (method, flag);
+				base.SetRequestUrl (requestUrl.GetText ());
+				this.SetPostData (data, 0, length);
+				PerformRequest (method, flag);
 			} finally {
 				// During a block upload the base N flag is true, so this reset is skipped and
 				// state survives between blocks. UploadInBlocks and CommitBlockList clear N and
 				// reset the request themselves in their own finally blocks.
 				if (!base.N) this.ClearParams ();
-				this.mS ();
+				this.ClearPostData ();
 				ResetRequest ();
 			}
 		}
 
 		protected internal override void ResetRequest () {
 			base.ResetRequest ();
-			base.Nj ("");
-			base.er ("");
+			base.SetAuthToken ("");
+			base.SetRequestContentType ("");
 			base.SetOtherHeaders ("");
-			base.NB ("");
+			base.SetAuthorizationValue ("");
 		}
 
 		/// <summary>
@@ -2205,7 +2205,7 @@ namespace CloudStorage {
 			try {
 				message.Format ("Server Error [%s]: ", new object[] {
 					errorCode});
-				message.Append (eu (iz ()));
+				message.Append (eu (GetStatusText ()));
 			} catch (Exception) {
 			}
 

@@ -257,11 +257,11 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public string GetRangeText() 
   {
-    return base.R.GetText();
+    return base.byteRange.GetText();
   }
   public void SetRangeText(string value) 
   {
-    base.R.Set(value);
+    base.byteRange.Set(value);
   }
 
 
@@ -274,18 +274,18 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   public string GetResumableUploadState() 
   {
     if (nextPartNumber <= 0 || this.largeFileId.Length() == 0) return "";
-    rdf.CopyFrom(this.largeFileId);
-    rdf.Append("<#[|]#>");
-    rdf.Append(nextPartNumber);
+    scratchText.CopyFrom(this.largeFileId);
+    scratchText.Append("<#[|]#>");
+    scratchText.Append(nextPartNumber);
     // The URL and token are written only as a pair, so the setter sees either 2 or 4 fields.
     if (partUploadUrl.Length()  > 0 && this.partUploadAuthToken.Length() > 0)
     {
-      rdf.Append("<#[|]#>");
-      rdf.Append(partUploadUrl.GetText());
-      rdf.Append("<#[|]#>");
-      rdf.Append(this.partUploadAuthToken.GetText());
+      scratchText.Append("<#[|]#>");
+      scratchText.Append(partUploadUrl.GetText());
+      scratchText.Append("<#[|]#>");
+      scratchText.Append(this.partUploadAuthToken.GetText());
     }
-    return rdf.GetText();
+    return scratchText.GetText();
   }
   public void SetResumableUploadState(string value) 
   {
@@ -479,7 +479,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void AddExtraParam(string name, string value) 
   {
-    this.Aj(extraParams, name, value, false);
+    this.SetNameValue(extraParams, name, value, false);
   }
 
 
@@ -488,9 +488,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     RequireValue(this.applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
     RequireValue(this.applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
 
-    QM(0);
-    base.QQ(this.applicationKeyId.GetText());
-    base.Qd(this.applicationKey.GetText());
+    SetAuthScheme(0);
+    base.SetAuthUser(this.applicationKeyId.GetText());
+    base.SetAuthPassword(this.applicationKey.GetText());
     // -1 keeps the authorize request from sending the main auth token, which is not yet known. The
     // key id and key set just before are used instead.
     authContext = -1;
@@ -513,14 +513,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       this.ClearParams();
 
       ObjectList partList = new ObjectList();
-      rdf.Clear();
+      scratchText.Clear();
       // All parts are collected in pages of 1000, the maximum for a page, because
       // b2_finish_large_file needs every part's SHA1 in a single call. rdf starts empty and
       // carries the next part number between pages.
       do 
       {
-        ListPartsPage(multipartFileId, 1000, false, partList, rdf);
-      } while (rdf.Length() > 0);
+        ListPartsPage(multipartFileId, 1000, false, partList, scratchText);
+      } while (scratchText.Length() > 0);
 
       TextBuffer url = new TextBuffer();
       BuildApiUrl("b2_finish_large_file", url);
@@ -562,7 +562,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     WriteStringField("destinationBucketId", destBucketId, 2);
     this.WriteRaw("fileName", destFileName);
-    WriteStringField("range", base.R.GetText(), 2);
+    WriteStringField("range", base.byteRange.GetText(), 2);
 
     // REPLACE is sent only when copying metadata is enabled and there is something to send: a
     // content type, a modified time, or at least one entry. Otherwise the source's metadata is
@@ -600,7 +600,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     this.WriteRaw("sourceFileId", srcFileId);
     this.WriteRaw("largeFileId", multipartFileId);
     WriteInt("partNumber", partNumber);
-    WriteStringField("range", base.R.GetText(), 2);
+    WriteStringField("range", base.byteRange.GetText(), 2);
     HeaderWriter.EndObject();
     SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
   }
@@ -635,13 +635,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     SendTextRequest(url.GetText(), 2, HeaderWriter.GetOutput());
 
     this.SetPath("/json/applicationKeyId");
-    rdf.Set(base.NodeText());
+    scratchText.Set(base.NodeText());
     // The new key id and the secret key are returned together as "id\nkey". Callers split the
     // result on the newline.
-    rdf.Append('\n');
+    scratchText.Append('\n');
     this.SetPath("/json/applicationKey");
-    rdf.Append(base.NodeText());
-    return rdf.GetText();
+    scratchText.Append(base.NodeText());
+    return scratchText.GetText();
   }
 
 
@@ -895,13 +895,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_keys", url);
     AddParam("accountId", accountInfo.p());
-    U(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
+    AddParamIntIf(!(maxAppKeyResults == -1), "maxKeyCount", maxAppKeyResults);
     AddParamIfSet("startApplicationKeyId", this.keyPagingToken.GetText());
     SendTextRequest(url.GetText(), 1, "");
 
     // The key list accumulates across pages only when base.m is set and a paging token was used.
     // Otherwise each call replaces the list.
-    if (!base.m || this.keyPagingToken.Length() == 0)
+    if (!base.AccumulatePages || this.keyPagingToken.Length() == 0)
     {
       appKeys.Clear();
     }
@@ -972,7 +972,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   public void SendApiRequest(string httpMethod, string operation, string body) 
   {
-    int method = base.Y(httpMethod, 1);
+    int method = base.GetMethodCode(httpMethod, 1);
     // Only methods 1, 2 and 3 are accepted, matching the GET, POST and HEAD uses elsewhere in this
     // class.
     if (method != 1 && method != 3 && method != 2) throw new ServiceException(202, "HttpMethod must be GET, HEAD, or POST.");
@@ -980,15 +980,15 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     TextBuffer url = new TextBuffer();
     BuildApiUrl(operation, url);
-    H(false, -1L, false);
+    PrepareRequest(false, -1L, false);
     this.SendTextRequest(url.GetText(), method, body, false);
     this.StoreResponseBody(requestBody, false);
 
     if (base.IsJsonContent())
     {
       TextBuffer response = new TextBuffer();
-      eb(response);
-      PV(response);
+      ReadBodyText(response);
+      OnResponseText(response);
     }
   }
 
@@ -1057,9 +1057,9 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     // -1 disables the size check, so every upload goes through the simple path.
     if (!(SimpleUploadLimit == -1L))
     {
-      this.my();
+      this.ForgetUploadFile();
 
-      long size = eI(requestBody);
+      long size = GetUploadSize(requestBody);
       if (size > SimpleUploadLimit) 
       {
         // The large-file path ends with its own FinishLargeFile call and returns the final file
@@ -1080,7 +1080,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       GetUploadUrl(bucketId, false, uploadUrl, uploadAuthToken);
       encodedValue.AppendUrlEncoded(fileName);
       this.AddHeader("X-Bz-File-Name", encodedValue.GetText());
-      base.er(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
+      base.SetRequestContentType(contentType.Length() > 0 ? contentType.GetText() : "b2/x-auto");
 
       // Set source last modified time from client modified time.
       AddHeaderIfSet("X-Bz-Info-src_last_modified_millis", clientModifiedTime.GetText());
@@ -1090,13 +1090,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         entry = (FileInfoEntry)metadata[i];
 
-        rdf.Set("X-Bz-Info-");
-        rdf.Append(entry.g());
+        scratchText.Set("X-Bz-Info-");
+        scratchText.Append(entry.g());
         encodedValue.Clear();
         // Metadata values are encoded before being placed in X-Bz-Info- headers, as the file name
         // is.
         encodedValue.AppendUrlEncoded(entry.v());
-        this.AddHeader(rdf.GetText(), encodedValue.GetText());
+        this.AddHeader(scratchText.GetText(), encodedValue.GetText());
       }
 
       // This is 2 so that a rejected upload token is reported as 702 instead of clearing the main
@@ -1184,13 +1184,13 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void DownloadFile(string url, string token) 
   {
-    eG(rdf);
-    AddHeaderIfSet("Range", rdf.GetText());
+    FormatRangeHeader(scratchText);
+    AddHeaderIfSet("Range", scratchText.GetText());
     try
     {
       SetDownloadMode(true);
       SetFollowRedirects(true);
-      base.Nj(token);
+      base.SetAuthToken(token);
       this.SendTextRequest(url, 1, "", false);
     }
     finally
@@ -1223,7 +1223,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void ComputeSha1(string sourcePath, ByteBuffer data, TextBuffer result) 
   {
-    P("sha1", sourcePath, data, requestBody, false, false, result);
+    ComputeDigest("sha1", sourcePath, data, requestBody, false, false, result);
   }
 
 
@@ -1262,7 +1262,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         BuildApiUrl("b2_list_file_names", url);
         AddParamIfSet("delimiter", delimiter.GetText());
-        U(!(maxResults == -1), "maxFileCount", maxResults);
+        AddParamIntIf(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
           AddParam("startFileName", this.fileListToken.GetText());
@@ -1282,7 +1282,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         BuildApiUrl("b2_list_file_versions", url);
         AddParamIfSet("delimiter", delimiter.GetText());
-        U(!(maxResults == -1), "maxFileCount", maxResults);
+        AddParamIntIf(!(maxResults == -1), "maxFileCount", maxResults);
         if (continuing)
         {
           StringList tokenParts = new StringList();
@@ -1292,7 +1292,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
           // are present.
           J(fileVersionToken.GetText(), "<#[|]#>", tokenParts);
           AddParam("startFileName", tokenParts.Get(0));
-          e(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
+          AddParamIf(tokenParts.GetCount() == 2, "startFileId", tokenParts.Get(1));
         }
         break;
       }
@@ -1301,7 +1301,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
     // Discard any pre-existing file list unless iterating with an existing subclass
     // ListFiles instance.
-    if (!(base.m && lastListMode == mode) || !continuing)
+    if (!(base.AccumulatePages && lastListMode == mode) || !continuing)
     {
       files.Clear();
     }
@@ -1402,14 +1402,14 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     TextBuffer url = new TextBuffer();
     BuildApiUrl("b2_list_parts", url);
     AddParam("fileId", fileId);
-    U(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
+    AddParamIntIf(!(startPart.Length() == 0), "startPartNumber", startPart.ToInt());
     // The sentinel -1 leaves maxPartCount to the server's default.
-    U(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
+    AddParamIntIf(!(maxCount == -1), "maxPartCount", maxCount); // -1 means the parameter is not sent.
     SendTextRequest(url.GetText(), 1, "");
 
     // Discard any pre-existing part list unless iterating with an existing subclass
     // ListParts instance.
-    if (!(!fireEvents || base.m) || startPart.Length() == 0)
+    if (!(!fireEvents || base.AccumulatePages) || startPart.Length() == 0)
     {
       partList.Clear();
     }
@@ -1453,8 +1453,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     {
       StringList capabilityList = new StringList();
       WriteChildValues(capabilityList);
-      this.T(capabilityList, ",", rdf);
-      accountInfo.PB(rdf.GetText());
+      this.T(capabilityList, ",", scratchText);
+      accountInfo.PB(scratchText.GetText());
     }
     if (base.PathExists("/json/absoluteMinimumPartSize")) 
     {
@@ -1506,8 +1506,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       if (this.PathExistsWithSuffix(keyPath.GetText(), "/capabilities")) 
       {
         WriteChildValues(capabilityList);
-        this.T(capabilityList, ",", rdf);
-        key.r(rdf.GetText());
+        this.T(capabilityList, ",", scratchText);
+        key.r(scratchText.GetText());
       }
       if (this.PathExistsWithSuffix(keyPath.GetText(), "/expirationTimestamp")) 
       {
@@ -1741,25 +1741,25 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       {
         // The source may be staged to a temporary file. Its path is recorded so the finally block
         // deletes it even when the upload throws.
-        if ((size > 0L || rcy != null) && this.mk())
+        if ((size > 0L || CurrentUploadStream != null) && this.EncryptionEnabled())
         {
           // SHA1 includes this entire buffer regardless of its size.
-          ea(sourcePath);
-          AB(sourcePath.GetText(), true, requestBody, rcy);
+          MakeTempFile(sourcePath);
+          ApplyEncryption(sourcePath.GetText(), true, requestBody, CurrentUploadStream);
           sourceCreated = true;
-          size = el(sourcePath.GetText());
+          size = GetFileSize(sourcePath.GetText());
         }
         // Part URL and token are fetched only when the resume state did not supply both.
         if (partUploadUrl.Length() == 0 || this.partUploadAuthToken.Length() == 0)
         {
           GetUploadUrl(this.largeFileId.GetText(), true, partUploadUrl, this.partUploadAuthToken);
         }
-        this.q(size, requestBody, sourcePath.GetText());
+        this.UploadInFragments(size, requestBody, sourcePath.GetText());
       }
       FinishLargeFile(this.largeFileId.GetText());
 
       // Return the completed fileId and reset state.
-      rdf.Set(this.largeFileId.GetText());
+      scratchText.Set(this.largeFileId.GetText());
       // After finishing, the resume state is cleared so the next large upload starts a new file,
       // and GetResumableUploadState returns "".
       transferOffset = 0L;
@@ -1767,12 +1767,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       partUploadUrl.Clear();
       this.partUploadAuthToken.Clear();
       this.largeFileId.Clear();
-      return rdf.GetText();
+      return scratchText.GetText();
     }
     finally
     {
       base.N = false;
-      if (sourceCreated) eM(sourcePath.GetText());
+      if (sourceCreated) RemoveTempFile(sourcePath.GetText());
       ResetRequestState();
     }
   }
@@ -1780,29 +1780,29 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
 
   private void UploadSimple(string uploadUrl, string uploadAuthToken, bool useSource) 
   {
-    this.my();
+    this.ForgetUploadFile();
 
     TextBuffer sourcePath = new TextBuffer();
     bool sourceCreated = false;
-    long length = eI(requestBody);
+    long length = GetUploadSize(requestBody);
     // The body length is recomputed from the staged file when one is created, so the length header
     // matches what is sent.
-    if (useSource && (length > 0L || rcy != null) && this.mk()) 
+    if (useSource && (length > 0L || CurrentUploadStream != null) && this.EncryptionEnabled()) 
     {
       // SHA1 includes this entire buffer regardless of its size.
-      ea(sourcePath);
-      AB(sourcePath.GetText(), true, requestBody, rcy);
+      MakeTempFile(sourcePath);
+      ApplyEncryption(sourcePath.GetText(), true, requestBody, CurrentUploadStream);
       sourceCreated = true;
-      length = el(sourcePath.GetText());
+      length = GetFileSize(sourcePath.GetText());
     }
     try 
     {
-      eS(length); // HTTP body length.
-      this.ComputeSha1(sourcePath.GetText(), null, rdf);
-      this.AddHeader("X-Bz-Content-Sha1", rdf.GetText());
-      base.Nj(uploadAuthToken);
+      SetUploadLength(length); // HTTP body length.
+      this.ComputeSha1(sourcePath.GetText(), null, scratchText);
+      this.AddHeader("X-Bz-Content-Sha1", scratchText.GetText());
+      base.SetAuthToken(uploadAuthToken);
       // An upload with no body still goes out as a POST with an empty body.
-      bool hasBody = eh(sourcePath.GetText());
+      bool hasBody = SendsBufferedData(sourcePath.GetText());
       if (hasBody)
       {
         SendRequestBody(uploadUrl, 2, requestBody.ToArray(), requestBody.Length(), true);
@@ -1814,8 +1814,8 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
     }
     finally
     { 
-      this.mH();
-      if (sourceCreated) eM(sourcePath.GetText());
+      this.ClearUploadFile();
+      if (sourceCreated) RemoveTempFile(sourcePath.GetText());
     }
   }
 
@@ -1862,7 +1862,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
   private void SendPart(ByteBuffer part, string sha1) 
   {
     authContext = 3;
-    base.Nj(this.partUploadAuthToken.GetText());
+    base.SetAuthToken(this.partUploadAuthToken.GetText());
     base.AddHeaderInt("X-Bz-Part-Number", nextPartNumber);
     this.AddHeader("X-Bz-Content-Sha1", sha1);
     SendRequestBody(partUploadUrl.GetText(), 2, part.ToArray(), part.Length(), true);
@@ -1997,23 +1997,23 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       // their own token first.
       if (authContext == 0) 
       {
-        this.Nj(authToken.GetText());
+        this.SetAuthToken(authToken.GetText());
       }
       BuildRequestUrl(url, requestUrl);
       ReadResponseHeaders();
       WriteRequestHeaders();
 
-      et(requestUrl.GetText());
-      this.C(body, 0, length);
+      SetRequestUrl(requestUrl.GetText());
+      this.SetPostData(body, 0, length);
 
-      D(method, isUpload);
+      PerformRequest(method, isUpload);
     }
     finally
     { 
       // Inside a multi-request operation (N set), this step is left to the operation's own finally
       // block.
       if (!base.N) this.ClearParams();
-      this.mS();
+      this.ClearPostData();
       ResetRequestState();
     }
   }
@@ -2031,12 +2031,12 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       pendingParams.Clear();
     }
     else base.ResetRequestState();
-    base.QQ("");
-    base.Qd("");
-    base.Nj("");
-    base.er("");
+    base.SetAuthUser("");
+    base.SetAuthPassword("");
+    base.SetAuthToken("");
+    base.SetRequestContentType("");
     base.SetOtherHeaders("");
-    base.NB("");
+    base.SetAuthorizationValue("");
   }
 
 

@@ -62,8 +62,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     listSharedResources = false;
     maxResults = -1;
     renameIfExists = false;
-    er("application/json");
-    this.Qy(1);
+    SetRequestContentType("application/json");
+    this.SetResponseMode(1);
     this.deltaToken.Clear();
     conflictBehavior.Clear();
     resourceId.Clear();
@@ -219,11 +219,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public string GetRange() {
-    return base.R.GetText();
+    return base.byteRange.GetText();
   }
 
   public void PathExists(string range) {
-    base.R.Set(range);
+    base.byteRange.Set(range);
   }
 
   public string GetRemoteId() {
@@ -364,8 +364,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         return groups.GetText();
       }
     } else if (setting.Is("Range")) {
-      if (setting.IsGet()) return base.R.GetText();
-      base.R.Set(setting.GetValue());
+      if (setting.IsGet()) return base.byteRange.GetText();
+      base.byteRange.Set(setting.GetValue());
     } else if (setting.Is("UserId")) {
       if (setting.IsGet()) return this.userId.GetText();
       this.userId.Set(setting.GetValue());
@@ -396,7 +396,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void Authorize(string name, string value) {
-    Aj(queryParams, name, value, false);
+    SetNameValue(queryParams, name, value, false);
   }
 
   public void RefreshAccessToken() {
@@ -532,7 +532,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendTextRequest(url.GetText(), 1, "");
     // When paging through ItemUrl with the base flag m set, the earlier pages are kept and the new
     // page is appended. Otherwise the drive list starts over.
-    if (! (this.m && itemUrl.Length() > 0)) ClearDrives();
+    if (! (this.AccumulatePages && itemUrl.Length() > 0)) ClearDrives();
     ParseDrives();
     // Stores the next page link back into ItemUrl, so calling ListDrives again fetches the next
     // page. An empty value ends paging.
@@ -576,7 +576,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   public void SendRequest(string method, string path, string body) {
-    switch (Y(method, 1)) {
+    switch (GetMethodCode(method, 1)) {
       case 1:
       case 3:
       case 2:
@@ -591,7 +591,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     TextBuffer url = new TextBuffer();
     // A path that already starts with the endpoint is treated as an absolute URL, for example a
     // next link from a prior response. Any other path is made relative with a leading slash.
-    if (GetLength(path) >= this.endpoint.Length() && U(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
+    if (GetLength(path) >= this.endpoint.Length() && CompareLeading(this.endpoint.GetText(), path, this.endpoint.Length()) == 0) {
       url.Set(path);
       absoluteUrl = decodeQuery = true;
     } else {
@@ -601,13 +601,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       url.Append(path);
     }
 
-    H(false, -1L, false);
-    SendTextRequest(url.GetText(), Y(method, 1), body, false);
+    PrepareRequest(false, -1L, false);
+    SendTextRequest(url.GetText(), GetMethodCode(method, 1), body, false);
     this.StoreResponseBody(this.uploadBuffer, false);
     if (base.IsJsonContent()) {
       TextBuffer text = new TextBuffer();
-      eb(text);
-      PV(text);
+      ReadBodyText(text);
+      OnResponseText(text);
     }
   }
 
@@ -823,21 +823,21 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       SetDownloadMode(true);
       // A Range header is sent when resuming a partial download (rct greater than 0) or when an
       // explicit range is set.
-      if (transferOffset > 0L || base.R.Length() > 0) {
+      if (transferOffset > 0L || base.byteRange.Length() > 0) {
         headers.Set(GetOtherHeaders());
         savedHeaders.Set(GetOtherHeaders());
         if (headers.Length() > 0 && ! headers.EndsWith("\r\n")) {
           headers.Append("\r\n");
         }
 
-        eG(range);
+        FormatRangeHeader(range);
         headers.Append("Range: ");
         headers.Append(range.GetText());
         headers.Append("\r\n");
         SetOtherHeaders(headers.GetText());
       }
 
-      T(true, size);
+      PrepareDownload(true, size);
       SendTextRequest(url.GetText(), 1, "", false);
     } finally {
       SetOtherHeaders(savedHeaders.GetText());
@@ -988,7 +988,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendTextRequest(url.GetText(), 1, "");
     // Results accumulate only while paging with the same mode and the base flag m set. A fresh
     // request or a mode change clears the list.
-    if (! (this.m && lastListMode == mode) || ! isNextLink) ClearResources();
+    if (! (this.AccumulatePages && lastListMode == mode) || ! isNextLink) ClearResources();
     ParseResources();
     switch (mode) {
       case 0:
@@ -1110,7 +1110,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   private void UpdateConflictBehavior() {
     // Precedence: rename if RenameIfExists is set, otherwise replace if the base overwrite flag
     // rcr is set, otherwise fail.
-    this.conflictBehavior.Set(renameIfExists ? "rename" : rcr ? "replace" : "fail");
+    this.conflictBehavior.Set(renameIfExists ? "rename" : overwriteAllowed ? "replace" : "fail");
 
   }
 
@@ -1176,26 +1176,26 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   }
 
   private void UploadResource(ResourceItem item, bool isNew) {
-    if (rcv && transferOffset > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
-    my();
+    if (resumable && transferOffset > 0L && resumeUrl.Length() == 0) throw new ServiceException(609, "ResumeURL must be set before attempting to resume an upload.");
+    ForgetUploadFile();
     TextBuffer tempPath = new TextBuffer();
     bool usingTempFile = false;
-    long length = eI(uploadBuffer);
+    long length = GetUploadSize(uploadBuffer);
     // Folders are never uploaded. An empty replacement for an existing item is skipped, while an
     // empty new file still gets created below.
     if (item.pR() != 0 || length == 0L && ! isNew) return;
-    if ((length > 0L || rcy != null) && mk()) {
-      ea(tempPath);
-      AB(tempPath.GetText(), true, uploadBuffer, rcy);
+    if ((length > 0L || CurrentUploadStream != null) && EncryptionEnabled()) {
+      MakeTempFile(tempPath);
+      ApplyEncryption(tempPath.GetText(), true, uploadBuffer, CurrentUploadStream);
       usingTempFile = true;
-      length = el(tempPath.GetText());
+      length = GetFileSize(tempPath.GetText());
     }
 
     TextBuffer savedContentType = new TextBuffer();
     TextBuffer savedHeaders = new TextBuffer();
-    int savedMode = tt();
+    int savedMode = GetResponseMode();
     try {
-      savedContentType.Set(ig());
+      savedContentType.Set(GetRequestContentType());
       savedHeaders.Set(GetOtherHeaders());
       ClearParams();
       base.N = true;
@@ -1206,29 +1206,29 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         BuildSelectedItemUrl("content", item.pv(), url);
         UpdateConflictBehavior();
         AddParam("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
-        er("application/octet-stream");
+        SetRequestContentType("application/octet-stream");
         try {
-          eS(0L);
+          SetUploadLength(0L);
           SendTextRequest(url.GetText(), 5, "");
         } finally {
-          mH();
+          ClearUploadFile();
         }
       } else {
         // A session is created unless a resumable upload is continuing from a known offset, in
         // which case the stored ResumeURL is reused.
-        if (! (rcv && transferOffset > 0L)) CreateUploadSession(item, isNew);
-        er("application/octet-stream");
-        if (rcv) {
-          Qy(0);
-          q(length, uploadBuffer, tempPath.GetText());
+        if (! (resumable && transferOffset > 0L)) CreateUploadSession(item, isNew);
+        SetRequestContentType("application/octet-stream");
+        if (resumable) {
+          SetResponseMode(0);
+          UploadInFragments(length, uploadBuffer, tempPath.GetText());
         } else UploadInSingleRequest(length, tempPath.GetText());
       }
 
     } finally {
-      if (usingTempFile) eM(tempPath.GetText());
-      er(savedContentType.GetText());
+      if (usingTempFile) RemoveTempFile(tempPath.GetText());
+      SetRequestContentType(savedContentType.GetText());
       SetOtherHeaders(savedHeaders.GetText());
-      Qy(savedMode);
+      SetResponseMode(savedMode);
       base.N = false;
       ResetFlags();
     }
@@ -1305,15 +1305,15 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     // A single request covers the whole range "0-(length-1)/length", for example "bytes 0-9/10"
     // for 10 bytes.
     SetContentRange(0L, length - 1L, length);
-    bool fromBuffer = eh(tempPath);
+    bool fromBuffer = SendsBufferedData(tempPath);
     if (fromBuffer && uploadBuffer.Length() == 0) return;
     try {
-      eS(length);
+      SetUploadLength(length);
       absoluteUrl = omitAuthorization = decodeQuery = true;
       if (fromBuffer) SendRequestBody(resumeUrl.GetText(), 5, uploadBuffer.ToArray(), uploadBuffer.Length(), true);
       else SendTextRequest(resumeUrl.GetText(), 5, "");
     } finally {
-      mH();
+      ClearUploadFile();
     }
   }
 
@@ -1326,7 +1326,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     SendRequestBody(resumeUrl.GetText(), 5, fragment.ToArray(), fragment.Length(), true);
     transferOffset = total;
     TextBuffer status = new TextBuffer();
-    status.Set(iz());
+    status.Set(GetStatusText());
     if (status.Contains("202")) ParseUploadStatus();
   }
 
@@ -1419,9 +1419,9 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
 
       BuildRequestUrl(path, fullUrl);
-      et(fullUrl.GetText());
-      C(body, 0, length);
-      D(method, isUpload);
+      SetRequestUrl(fullUrl.GetText());
+      SetPostData(body, 0, length);
+      PerformRequest(method, isUpload);
     } finally {
       // The token is restored only when one was saved, so a request made with omitAuthorization
       // cannot wipe the bearer token for later calls.
@@ -1430,7 +1430,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       }
 
       if (! base.N) ClearParams();
-      mS();
+      ClearPostData();
       ResetFlags();
     }
   }

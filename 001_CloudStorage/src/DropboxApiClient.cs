@@ -84,7 +84,7 @@ namespace CloudStorage {
       thumbnailFormat = 0;
       thumbnailMode = 0;
       thumbnailSize = 1;
-      er("application/json");
+      SetRequestContentType("application/json");
 
       account.x();
       listCursor.Clear();
@@ -425,7 +425,7 @@ namespace CloudStorage {
     }
 
     public void AddRequestHeader(string name, string value) {
-      Aj(requestHeaders, name, value, false);
+      SetNameValue(requestHeaders, name, value, false);
     }
 
     public void RefreshOAuthToken() {
@@ -523,18 +523,18 @@ namespace CloudStorage {
       else {
         // For exports written to a local file, the export extension is appended when the file name
         // does not already end with it. The comparison is made on copies passed through o().
-        if (isExport && rcq.v() > 0 && rcx == null) {
+        if (isExport && LocalFileName.v() > 0 && CurrentDownloadStream == null) {
           var extension = new TextBuffer();
           var localFile = new TextBuffer();
           extension.Set(".");
           extension.Append(metadata.a());
           extension.ToLower();
-          localFile.Set(rcq.a());
+          localFile.Set(LocalFileName.a());
           localFile.ToLower();
           if (!localFile.EndsWith(extension.GetText())) {
-            rcq.U(".");
-            rcq.U(metadata.a());
-            Pu(rcq);
+            LocalFileName.U(".");
+            LocalFileName.U(metadata.a());
+            SetLocalFileName(LocalFileName);
           }
         }
         switch (downloadType) {
@@ -640,7 +640,7 @@ namespace CloudStorage {
       }
       SendTextRequest("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, HeaderWriter.GetOutput());
       // Results accumulate only while the previous call succeeded and a shared link cursor is set.
-      if (base.m == false || sharedLinksCursor.Length() == 0) {
+      if (base.AccumulatePages == false || sharedLinksCursor.Length() == 0) {
         sharedLinks.Clear();
       }
       ParseSharedLinks();
@@ -689,7 +689,7 @@ namespace CloudStorage {
     }
 
     public void SendRequest(string httpMethod, string requestPath, string body) {
-      var method = Y(httpMethod, 2);
+      var method = GetMethodCode(httpMethod, 2);
       if (method != 1 && method != 2) throw new ServiceException(202, "HttpMethod must be GET or POST.");
       if (GetLength(requestPath) == 0) throw new ServiceException(202, "RequestPath must not be empty.");
 
@@ -702,13 +702,13 @@ namespace CloudStorage {
       url.Append(requestPath);
       // A request without a body omits the content type.
       if (GetLength(body) == 0) omitContentType = true;
-      H(false, -1L, false);
+      PrepareRequest(false, -1L, false);
       SendTextRequest(url.GetText(), method, body, false);
       StoreResponseBody(uploadContent, false);
       if (IsJsonContent()) {
         var response = new TextBuffer();
-        eb(response);
-        PV(response);
+        ReadBodyText(response);
+        OnResponseText(response);
       }
     }
 
@@ -719,7 +719,7 @@ namespace CloudStorage {
       if (revisionId.Length() > 0) {
         mode.Set("update");
       }
-      else if (renameIfExists == false && rcr) {
+      else if (renameIfExists == false && overwriteAllowed) {
         mode.Set("overwrite");
       }
       else {
@@ -748,7 +748,7 @@ namespace CloudStorage {
         // The timeout is raised 90 seconds above the long-poll timeout so the local request does
         // not give up before the server answers. For example, a timeout of 120 waits up to 210
         // seconds. The earlier value is restored in the finally block even if the request fails.
-        VE(timeout + 90);
+        SetTimeout(timeout + 90);
         // The long-poll endpoint takes no bearer token, so the authorization value is withheld for
         // this one request only.
         omitAuthorization = true;
@@ -756,7 +756,7 @@ namespace CloudStorage {
         changed = (PathExists("/json/changes") && IsTrue());
       }
       finally {
-        VE(previousTimeout);
+        SetTimeout(previousTimeout);
       }
       return changed;
     }
@@ -766,7 +766,7 @@ namespace CloudStorage {
       HeaderWriter.BeginObject();
       // Only a chunked upload with content is wrapped in cursor and commit objects. The second jR
       // after the fields closes the extra commit object.
-      if (length > 0L && rcv) {
+      if (length > 0L && resumable) {
         if (uploadSessionId.Length() == 0) throw new ServiceException(508, "UploadSessionId must be set before attempting to commit a resumable upload.");
 
         HeaderWriter.SetNextName("cursor");
@@ -796,7 +796,7 @@ namespace CloudStorage {
       WriteStringField("client_modified", ConvertDate(clientModifiedTime.GetText(), dateFormat.GetText(), "yyyy-MM-ddTHH:mm:ssZ"), 2);
       WriteBool("mute", muteFileUploads);
       HeaderWriter.EndObject();
-      if (length > 0L && rcv) {
+      if (length > 0L && resumable) {
         HeaderWriter.EndObject();
       }
       result.Set(HeaderWriter.GetOutput());
@@ -1022,21 +1022,21 @@ namespace CloudStorage {
     private bool IsValidPath(string path) {
       var length = GetLength(path);
       // A valid path is either empty or longer than "/", starts with "/", and contains no "id:".
-      return length == 0 || (length > 1 && Y("/", path, 1) == 0 && !path.Contains("id:"));
+      return length == 0 || (length > 1 && CompareStart("/", path, 1) == 0 && !path.Contains("id:"));
     }
 
     private bool IsIdPath(string path) {
       // An id path is an "id:" value with a "/" after it. IndexOf starts at 4, so a slash at index
       // 3 does not count.
-      return GetLength(path) > 6 && Y("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
+      return GetLength(path) > 6 && CompareStart("id:", path, 3) == 0 && !(path.IndexOf('/', 4) < 4);
     }
 
     private bool IsId(string path) {
-      return GetLength(path) > 3 && Y("id:", path, 3) == 0 && path.IndexOf('/') == -1;
+      return GetLength(path) > 3 && CompareStart("id:", path, 3) == 0 && path.IndexOf('/') == -1;
     }
 
     private bool IsRevision(string value) {
-      return GetLength(value) > 4 && Y("rev:", value, 4) == 0;
+      return GetLength(value) > 4 && CompareStart("rev:", value, 4) == 0;
     }
 
     private void ListResources(int operation, string path, string query) {
@@ -1119,7 +1119,7 @@ namespace CloudStorage {
       // Results are cleared unless this is a continuation of the same operation as the previous
       // call, so pages accumulate only while paging one kind of listing. For example, a folder
       // page followed by a search never mixes the two result sets.
-      if (!(base.m && lastListOperation == operation) || !continuing) {
+      if (!(base.AccumulatePages && lastListOperation == operation) || !continuing) {
         resources.Clear();
       }
       ParseResources();
@@ -1365,34 +1365,34 @@ namespace CloudStorage {
     private void UploadResource(string path, string mode) {
       // Resuming from a non-zero offset needs the session that was already started. Without it the
       // finish call would have no cursor to commit to.
-      if (rcv && transferOffset > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
+      if (resumable && transferOffset > 0L && uploadSessionId.Length() == 0) throw new ServiceException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
-      my();
+      ForgetUploadFile();
       var tempFile = new TextBuffer();
       var usedTempFile = false;
-      var length = eI(uploadContent);
-      if ((length > 0L || rcy != null) && mk()) {
-        ea(tempFile);
-        AB(tempFile.GetText(), true, uploadContent, rcy);
+      var length = GetUploadSize(uploadContent);
+      if ((length > 0L || CurrentUploadStream != null) && EncryptionEnabled()) {
+        MakeTempFile(tempFile);
+        ApplyEncryption(tempFile.GetText(), true, uploadContent, CurrentUploadStream);
         usedTempFile = true;
-        length = el(tempFile.GetText());
+        length = GetFileSize(tempFile.GetText());
       }
       var contentType = new TextBuffer();
       var headers = new TextBuffer();
-      var timeout = tt();
+      var timeout = GetResponseMode();
       try {
-        contentType.Set(ig());
+        contentType.Set(GetRequestContentType());
         headers.Set(GetOtherHeaders());
         ClearParams();
-        er("application/octet-stream");
+        SetRequestContentType("application/octet-stream");
         N = true;
         var args = new TextBuffer();
         // For a chunked upload, the chunks are sent first through UploadSessionChunk. Only then is
         // the session finished, with the commit arguments wrapped in a cursor/commit object. The
         // session id is cleared after finishing so that the next upload starts a new session.
-        if (length > 0L && rcv) {
-          Qy(0);
-          q(length, uploadContent, tempFile.GetText());
+        if (length > 0L && resumable) {
+          SetResponseMode(0);
+          UploadInFragments(length, uploadContent, tempFile.GetText());
           BuildUploadArgs(path, mode, length, args);
           AddParam("arg", args.GetText());
           SendTextRequest("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
@@ -1408,10 +1408,10 @@ namespace CloudStorage {
         // This restores the content type, headers and timeout that were replaced for the
         // octet-stream upload, and removes any temporary file. It runs even when the upload
         // throws.
-        if (usedTempFile) eM(tempFile.GetText());
-        er(contentType.GetText());
+        if (usedTempFile) RemoveTempFile(tempFile.GetText());
+        SetRequestContentType(contentType.GetText());
         SetOtherHeaders(headers.GetText());
-        Qy(timeout);
+        SetResponseMode(timeout);
         N = false;
         ResetRequestFlags();
       }
@@ -1419,8 +1419,8 @@ namespace CloudStorage {
 
     private void UploadSimple(long length, string file) {
       try {
-        eS(length);
-        var sendContent = eh(file);
+        SetUploadLength(length);
+        var sendContent = SendsBufferedData(file);
         if (sendContent) {
           SendRequestContent("https://content.dropboxapi.com/2/files/upload", 2, uploadContent.ToArray(), uploadContent.Length(), true);
         }
@@ -1429,7 +1429,7 @@ namespace CloudStorage {
         }
       }
       finally {
-        mH();
+        ClearUploadFile();
       }
     }
 
@@ -1521,26 +1521,26 @@ namespace CloudStorage {
           base.SetRequestBody("");
         }
         if (omitContentType) {
-          savedContentType.Set(ig());
-          er("");
+          savedContentType.Set(GetRequestContentType());
+          SetRequestContentType("");
         }
         BuildUrl(url, fullUrl);
-        et(fullUrl.GetText());
-        C(content, 0, length);
-        D(method, parseResponse);
+        SetRequestUrl(fullUrl.GetText());
+        SetPostData(content, 0, length);
+        PerformRequest(method, parseResponse);
       }
       finally {
         if (savedBody.Length() > 0) {
           base.SetRequestBody(savedBody.GetText());
         }
         if (savedContentType.Length() > 0) {
-          er(savedContentType.GetText());
+          SetRequestContentType(savedContentType.GetText());
         }
         // Request state is reset after each call unless N is set. LoadAccountAndSpace and
         // UploadResource set N so that their several calls share state.
         if (!this.N) ClearParams();
 
-        mS();
+        ClearPostData();
         // The per-request omit flags never carry over to the next request.
         ResetRequestFlags();
       }

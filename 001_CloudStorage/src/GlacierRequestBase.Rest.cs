@@ -12,9 +12,9 @@ namespace CloudStorage {
 	internal abstract partial class GlacierRequestBase {
 		private static readonly string[] Methods = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" };
 		protected internal ObjectList pendingParams = new ObjectList();
-		protected internal TextBuffer rdf = new TextBuffer();
+		protected internal TextBuffer scratchText = new TextBuffer();
 		protected internal long transferOffset;
-		protected internal bool rcr;
+		protected internal bool overwriteAllowed;
 		/// <summary>An upload is running (the next request keeps its parameters).</summary>
 		protected internal new bool N;
 		private string nextUrl = "", uploadFile = "";
@@ -24,9 +24,9 @@ namespace CloudStorage {
 		private bool encodeUrl = true;
 		private string otherHeaders = "", accessToken = "";
 		/// <summary>The byte range asked of a download ("first-last"), set by the client.</summary>
-		protected internal TextBuffer R = new TextBuffer();
+		protected internal TextBuffer byteRange = new TextBuffer();
 		/// <summary>Uploads go in fragments (resumable sessions).</summary>
-		protected internal bool rcv;
+		protected internal bool resumable;
 		/// <summary>The fragment size of a fragmented upload.</summary>
 		protected internal int ChunkSize = 10 * 327680;
 		/// <summary>The fragment size a client keeps itself (-1: not known yet).</summary>
@@ -37,13 +37,13 @@ namespace CloudStorage {
 		public void AddHeader(string name, string value) { pendingHeaders.Add(new NameValuePair(name, value)); }
 		public void AddHeaderIfSet(string name, string value) { if (!string.IsNullOrEmpty(value)) AddHeader(name, value); }
 		public void AddHeaderInt(string name, int value) { AddHeader(name, value.ToString()); }
-		public void U(bool send, string name, int value) { if (send) AddParamInt(name, value); }
-		public void e(bool send, string name, string value) { if (send) AddParam(name, value); }
+		public void AddParamIntIf(bool send, string name, int value) { if (send) AddParamInt(name, value); }
+		public void AddParamIf(bool send, string name, string value) { if (send) AddParam(name, value); }
 		/// <summary>The explicit Authorization value ("" clears it).</summary>
-		public void NB(string value) { SetAuthorization(value); }
+		public void SetAuthorizationValue(string value) { SetAuthorization(value); }
 		/// <summary>The digest (algorithm "sha1", "md5", "sha256") of the file at path, else of data, else of
 		/// the body; hex (upper-case when upper) or base64.</summary>
-		public void P(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) {
+		public void ComputeDigest(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) {
 			byte[] bytes = !string.IsNullOrEmpty(path) ? File.ReadAllBytes(path) : data != null && data.Length() > 0 ? data.ToArray() : body == null ? StringUtil.pkc : body.ToArray();
 			using (System.Security.Cryptography.HashAlgorithm h = algorithm == "md5" ? (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.MD5.Create()
 				: algorithm == "sha256" ? System.Security.Cryptography.SHA256.Create() : (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.SHA1.Create()) {
@@ -55,23 +55,23 @@ namespace CloudStorage {
 		public virtual int GetFragmentSize() { return ChunkSize; }
 		public virtual void SetFragmentSize(int size) { if (size <= 0) throw new ServiceException(202, "FragmentSize must be greater than 0."); ChunkSize = size; }
 		/// <summary>Pages of a listing accumulate.</summary>
-		protected internal bool m { get { return accumulateResults; } set { accumulateResults = value; } }
+		protected internal bool AccumulatePages { get { return accumulateResults; } set { accumulateResults = value; } }
 
 		/// <summary>Extra request header lines ("Name: value\r\n...").</summary>
 		public void SetOtherHeaders(string headers) { otherHeaders = headers ?? ""; }
 		public string GetOtherHeaders() { return otherHeaders; }
-		public void er(string type) { SetContentType(type); }
-		public string ig() { return GetContentType(); }
-		public int tt() { return responseMode; }
+		public void SetRequestContentType(string type) { SetContentType(type); }
+		public string GetRequestContentType() { return GetContentType(); }
+		public int GetResponseMode() { return responseMode; }
 		/// <summary>The status code of the last response, as text.</summary>
-		public string iz() { return GetStatusCode().ToString(); }
-		public int U(string a, string b, int count) { return Y(a, b, count); }
+		public string GetStatusText() { return GetStatusCode().ToString(); }
+		public int CompareLeading(string a, string b, int count) { return CompareStart(a, b, count); }
 		/// <summary>The Range value of a download: the client's range, else from StartByte on.</summary>
-		public void eG(TextBuffer range) { range.SetText("bytes=" + (R.GetLength() > 0 ? R.GetText() : transferOffset + "-")); }
+		public void FormatRangeHeader(TextBuffer range) { range.SetText("bytes=" + (byteRange.GetLength() > 0 ? byteRange.GetText() : transferOffset + "-")); }
 		/// <summary>Before a plain request: no download, no expected length, no fragments.</summary>
-		public void H(bool download, long length, bool fragments) { SetDownloadMode(download); SetContentLength(length); }
+		public void PrepareRequest(bool download, long length, bool fragments) { SetDownloadMode(download); SetContentLength(length); }
 		/// <summary>Before a download of a known size.</summary>
-		public void T(bool download, long size) { SetDownloadMode(download); }
+		public void PrepareDownload(bool download, long size) { SetDownloadMode(download); }
 		private string requestBody = "";
 		/// <summary>The body text of the next request.</summary>
 		public virtual void SetRequestBody(string body) { requestBody = body ?? ""; }
@@ -81,7 +81,7 @@ namespace CloudStorage {
 
 		/// <summary>Sends the upload source (temp file, upload stream, local file, else data) from StartByte on
 		/// in fragments of ChunkSize: OnFragmentSent sends each and moves StartByte; FireFragmentComplete may cancel.</summary>
-		public void q(long length, ByteBuffer data, string tempPath) {
+		public void UploadInFragments(long length, ByteBuffer data, string tempPath) {
 			Stream source;
 			if (!string.IsNullOrEmpty(tempPath)) source = File.OpenRead(tempPath);
 			else if (uploadStream != null) source = uploadStream.BaseStream;
@@ -125,7 +125,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Adds name=value to a parameter list (replacing an entry of that name when replace).</summary>
-		public void Aj(ObjectList list, string name, string value, bool replace) {
+		public void SetNameValue(ObjectList list, string name, string value, bool replace) {
 			if (replace) for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) { ((NameValuePair)list[i]).SetValue(value); return; }
 			list.Add(new NameValuePair(name, value));
 		}
@@ -137,15 +137,15 @@ namespace CloudStorage {
 			return true;
 		}
 
-		protected internal Stream2 rcy { get { return uploadStream; } set { uploadStream = value; } }
+		protected internal Stream2 CurrentUploadStream { get { return uploadStream; } set { uploadStream = value; } }
 		/// <summary>The download stream.</summary>
-		protected internal Stream2 rcx { get { return downloadStream; } set { downloadStream = value; } }
+		protected internal Stream2 CurrentDownloadStream { get { return downloadStream; } set { downloadStream = value; } }
 		private readonly LocalPath localName = new LocalPath();
 		/// <summary>The local file's name, to be changed in place and set back with Pu.</summary>
-		protected internal LocalPath rcq { get { if (localName.getValue() != localFile.GetText()) localName.setValue(localFile.GetText()); return localName; } }
-		public void Pu(LocalPath name) { localFile.SetText(name.getValue()); }
+		protected internal LocalPath LocalFileName { get { if (localName.getValue() != localFile.GetText()) localName.setValue(localFile.GetText()); return localName; } }
+		public void SetLocalFileName(LocalPath name) { localFile.SetText(name.getValue()); }
 		/// <summary>The timeout in seconds.</summary>
-		public void VE(int seconds) { SetTimeoutSeconds(seconds); }
+		public void SetTimeout(int seconds) { SetTimeoutSeconds(seconds); }
 
 		// ---- parameters of the next request ----
 		public void AddParam(string name, string value) { pendingParams.Add(new NameValuePair(name, value)); }
@@ -157,7 +157,7 @@ namespace CloudStorage {
 			return false;
 		}
 		public void ClearParams() { pendingParams.Clear(); }
-		public void mS() { postData = StringUtil.pkc; }
+		public void ClearPostData() { postData = StringUtil.pkc; }
 
 		// ---- checks and text helpers ----
 		/// <summary>Refuses an empty (or, with trim, blank) value with the message.</summary>
@@ -166,13 +166,13 @@ namespace CloudStorage {
 		}
 		public void RequireValue(string value, string message) { RequireValue(value, message, true); }
 		/// <summary>The method code of a method name (def when unknown).</summary>
-		public int Y(string method, int def) {
+		public int GetMethodCode(string method, int def) {
 			int i = Array.IndexOf(Methods, (method ?? "").ToUpperInvariant());
 			return i > 0 ? i : def;
 		}
 		/// <summary>Compares the first count chars of a and b (0 when equal).</summary>
-		public int Y(string a, string b, int count) { return string.CompareOrdinal(a ?? "", 0, b ?? "", 0, count); }
-		public void g(string text, string separator, StringList result, bool trim, bool keepEmpty, bool clear) {
+		public int CompareStart(string a, string b, int count) { return string.CompareOrdinal(a ?? "", 0, b ?? "", 0, count); }
+		public void SplitText(string text, string separator, StringList result, bool trim, bool keepEmpty, bool clear) {
 			if (clear) result.Clear();
 			foreach (string part in (text ?? "").Split(new[] { separator }, StringSplitOptions.None)) {
 				string p = trim ? part.Trim() : part;
@@ -182,21 +182,21 @@ namespace CloudStorage {
 		public void J(string text, string separator, StringList result) { SplitList(text, separator, result); }
 		public void T(StringList items, string separator, TextBuffer result) { JoinList(items, separator, result); }
 		/// <summary>The response body as text.</summary>
-		public void eb(TextBuffer result) { result.SetBytes(GetResponseBody()); }
+		public void ReadBodyText(TextBuffer result) { result.SetBytes(GetResponseBody()); }
 
 		// ---- sign-in ----
-		public void QM(int scheme) { authScheme = scheme; }
+		public void SetAuthScheme(int scheme) { authScheme = scheme; }
 		public virtual int GetAuthMechanism() { return authScheme; }
-		public void QQ(string user) { authUser = user ?? ""; }
-		public void Qd(string password) { authPassword = password ?? ""; }
+		public void SetAuthUser(string user) { authUser = user ?? ""; }
+		public void SetAuthPassword(string password) { authPassword = password ?? ""; }
 		/// <summary>The Authorization value of the next requests: sent as it is (a SharedKey signature, a B2 token,
 		/// "Bearer ..."), a bare token as Bearer under scheme 6.</summary>
-		public void Nj(string token) { authToken = token ?? ""; }
+		public void SetAuthToken(string token) { authToken = token ?? ""; }
 
 		// ---- downloads ----
 		public void SetFollowRedirects(bool value) { SetFollowRedirects(value ? 1 : 0); }
 		/// <summary>1: the body is data for the caller, not a document to parse.</summary>
-		public void Qy(int mode) { responseMode = mode; }
+		public void SetResponseMode(int mode) { responseMode = mode; }
 		/// <summary>Keeps the downloaded body in data and, with toLocal, writes it to the local file.</summary>
 		public void StoreResponseBody(ByteBuffer data, bool toLocal) {
 			data.Set(GetResponseBody());
@@ -204,31 +204,31 @@ namespace CloudStorage {
 		}
 
 		// ---- uploads ----
-		public void my() { uploadFile = ""; }
+		public void ForgetUploadFile() { uploadFile = ""; }
 		/// <summary>The size of what will be uploaded: the local file, else the buffered data.</summary>
-		public long eI(ByteBuffer data) {
+		public long GetUploadSize(ByteBuffer data) {
 			if (uploadStream != null) return -1;
 			if (localFile.GetLength() > 0) return new FileInfo2(localFile.GetText()).Length;
 			return data.Length();
 		}
-		public bool mk() { return IsEncryptionEnabled(); }
-		public void ea(TextBuffer path) { CreateTempFile(path); }
-		public void AB(string path, bool encrypt, ByteBuffer data, Stream2 stream) { ProcessEncryption(path, encrypt, data, stream); }
-		public long el(string path) { return new FileInfo2(path).Length; }
+		public bool EncryptionEnabled() { return IsEncryptionEnabled(); }
+		public void MakeTempFile(TextBuffer path) { CreateTempFile(path); }
+		public void ApplyEncryption(string path, bool encrypt, ByteBuffer data, Stream2 stream) { ProcessEncryption(path, encrypt, data, stream); }
+		public long GetFileSize(string path) { return new FileInfo2(path).Length; }
 		/// <summary>Whether the buffered data is the body: false when a temp file, the upload stream or the local
 		/// file is to be sent instead (the temp file path is kept for that).</summary>
-		public bool eh(string tempPath) {
+		public bool SendsBufferedData(string tempPath) {
 			if (!string.IsNullOrEmpty(tempPath)) { uploadFile = tempPath; return false; }
 			return uploadStream == null && localFile.GetLength() == 0;
 		}
-		public void eS(long length) { SetContentLength(length); }
-		public void mH() { uploadFile = ""; }
-		public void eM(string path) { DeleteTempFile(path); }
+		public void SetUploadLength(long length) { SetContentLength(length); }
+		public void ClearUploadFile() { uploadFile = ""; }
+		public void RemoveTempFile(string path) { DeleteTempFile(path); }
 		public void mq() { uploadFile = ""; }
 
 		// ---- the request ----
-		public void et(string url) { nextUrl = url ?? ""; }
-		public void C(byte[] data, int offset, int length) {
+		public void SetRequestUrl(string url) { nextUrl = url ?? ""; }
+		public void SetPostData(byte[] data, int offset, int length) {
 			if (data == null || length <= 0) { postData = StringUtil.pkc; return; }
 			postData = new byte[length];
 			Array.Copy(data, offset, postData, 0, length);
@@ -242,8 +242,8 @@ namespace CloudStorage {
 			SendRequestBody(url, method, data, data.Length, true);
 			if (parse && responseMode == 0 && GetResponseBody().Length > 0 && GetResponseHeader("Content-Type").Contains("json")) {
 				TextBuffer text = new TextBuffer();
-				eb(text);
-				PV(text);
+				ReadBodyText(text);
+				OnResponseText(text);
 			}
 		}
 
@@ -259,18 +259,18 @@ namespace CloudStorage {
 				full.Append(i == 0 && url.IndexOf('?') < 0 ? '?' : '&').Append(TextFormat.UrlEncode(p.GetName())).Append('=').Append(TextFormat.UrlEncode(p.GetValue()));
 			}
 			try {
-				et(full.ToString());
-				C(data, 0, length);
-				D(method, finish);
+				SetRequestUrl(full.ToString());
+				SetPostData(data, 0, length);
+				PerformRequest(method, finish);
 			} finally {
 				if (!N) ClearParams();
-				mS();
+				ClearPostData();
 				ResetFlags();
 			}
 		}
 
 		/// <summary>Performs the request set by et and C; an error answer with a body goes to ThrowRemoteException.</summary>
-		public void D(int method, bool finish) {
+		public void PerformRequest(int method, bool finish) {
 			string name = method > 0 && method < Methods.Length ? Methods[method] : "GET";
 			string auth = "";
 			if (authScheme == 0 && authUser.Length > 0) auth = "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(authUser + ":" + authPassword));
@@ -297,7 +297,7 @@ namespace CloudStorage {
 			} catch (ServiceException ex) {
 				if (GetResponseBody().Length > 0) {
 					TextBuffer text = new TextBuffer();
-					eb(text);
+					ReadBodyText(text);
 					ThrowServerError(text);
 				} else OnEmptyError();
 				throw new ServiceException(ex, ex.getCode(), ex.Message);
@@ -349,37 +349,37 @@ namespace CloudStorage {
 		private readonly TextBuffer valueHolder = new TextBuffer();
 		/// <summary>A scratch text.</summary>
 		protected internal TextBuffer JsonValueHolder { get { return valueHolder; } }
-		protected internal bool Resumable { get { return rcv; } set { rcv = value; } }
+		protected internal bool Resumable { get { return resumable; } set { resumable = value; } }
 		protected internal long UploadOffset { get { return transferOffset; } set { transferOffset = value; } }
 		protected internal bool IsTransferring { get { return N; } set { N = value; } }
-		protected internal bool Overwrite { get { return rcr; } set { rcr = value; } }
+		protected internal bool Overwrite { get { return overwriteAllowed; } set { overwriteAllowed = value; } }
 		protected internal Stream2 UploadSource { get { return uploadStream; } set { uploadStream = value; } }
 		protected internal ObjectList QueryParams { get { return queryParams; } }
 		public void SplitString(string text, string separator, StringList result) { SplitList(text, separator, result); }
-		public void ReadResponseText(TextBuffer result) { eb(result); }
-		public void ParseResponse(TextBuffer text) { PV(text); }
-		public string GetResponseContentType() { return iu(); }
+		public void ReadResponseText(TextBuffer result) { ReadBodyText(result); }
+		public void ParseResponse(TextBuffer text) { OnResponseText(text); }
+		public string GetResponseContentType() { return ResponseContentType(); }
 		public void AddQueryParamLong(string name, long value) { AddQueryParam(name, value.ToString()); }
 		public void AddOptionalQueryParam(string name, string value) { AddQueryParamIfSet(name, value); }
 		public void DeliverResponse(ByteBuffer data, bool toLocal) { StoreResponseBody(data, toLocal); }
-		public void WriteTempFile(string path, bool encrypt, ByteBuffer data, Stream2 stream) { AB(path, encrypt, data, stream); }
-		public void SetRequestMode(int mode) { Qy(mode); }
-		public void PrepareUploadData(long length) { eS(length); }
-		public bool LoadUploadData(string tempPath) { return eh(tempPath); }
-		public bool UsesLocalFile() { return mk(); }
-		public void UploadInChunks(long length, ByteBuffer data, string tempPath) { q(length, data, tempPath); }
-		public void EndUpload() { mH(); }
+		public void WriteTempFile(string path, bool encrypt, ByteBuffer data, Stream2 stream) { ApplyEncryption(path, encrypt, data, stream); }
+		public void SetRequestMode(int mode) { SetResponseMode(mode); }
+		public void PrepareUploadData(long length) { SetUploadLength(length); }
+		public bool LoadUploadData(string tempPath) { return SendsBufferedData(tempPath); }
+		public bool UsesLocalFile() { return EncryptionEnabled(); }
+		public void UploadInChunks(long length, ByteBuffer data, string tempPath) { UploadInFragments(length, data, tempPath); }
+		public void EndUpload() { ClearUploadFile(); }
 		/// <summary>Ends a request: the upload source of the operation is kept, the content length forgotten.</summary>
 		public void CompleteRequest() { FinishRequest(); }
-		public void EndOperation() { mH(); ResetFlags(); }
-		public void BeginDownload(bool download, long size) { T(download, size); }
-		public void PrepareTransfer(bool download, long length, bool fragments) { H(download, length, fragments); }
+		public void EndOperation() { ClearUploadFile(); ResetFlags(); }
+		public void BeginDownload(bool download, long size) { PrepareDownload(download, size); }
+		public void PrepareTransfer(bool download, long length, bool fragments) { PrepareRequest(download, length, fragments); }
 		/// <summary>A transfer starts afresh: no abort pending, no expected length.</summary>
 		public void ResetTransfer() { disconnect(); SetContentLength(-1); }
-		public void AddNameValue(ObjectList list, string name, string value, bool replace) { Aj(list, name, value, replace); }
-		public long GetUploadLength(ByteBuffer data) { return eI(data); }
-		public long GetFileLength(string path) { return el(path); }
-		public void HashData(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) { P(algorithm, path, data, body, base64, upper, result); }
+		public void AddNameValue(ObjectList list, string name, string value, bool replace) { SetNameValue(list, name, value, replace); }
+		public long GetUploadLength(ByteBuffer data) { return GetUploadSize(data); }
+		public long GetFileLength(string path) { return GetFileSize(path); }
+		public void HashData(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) { ComputeDigest(algorithm, path, data, body, base64, upper, result); }
 		public void SetRequestBody(byte[] body) { SetRequestData(body); }
 	}
 

@@ -85,10 +85,10 @@ namespace CloudStorage {
 		protected internal virtual void OnDataFragment(string name, int length, byte[] data, int offset, bool last) { base.OnTransfer(name, length, data, offset, last); }
 
 		/// <summary>Called with each block of a body as it is read (the JSON clients parse it as it comes).</summary>
-		protected internal virtual void PV(TextBuffer data) { FireLog(3, data.GetLength() + " chars read", "Info"); }
+		protected internal virtual void OnResponseText(TextBuffer data) { FireLog(3, data.GetLength() + " chars read", "Info"); }
 
 		/// <summary>The Content-Type of the last response.</summary>
-		public string iu() { return GetResponseHeader("Content-Type"); }
+		public string ResponseContentType() { return GetResponseHeader("Content-Type"); }
 
 		public void AddQueryParam(string name, string value) { queryParams.Add(new NameValuePair(name, value)); }
 		public void AddQueryParamIfSet(string name, string value) { if (!string.IsNullOrEmpty(value)) AddQueryParam(name, value); }

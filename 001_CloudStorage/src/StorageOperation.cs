@@ -25,7 +25,7 @@ namespace CloudStorage {
 		// ---- the response tree ----
 		/// <summary>Starts a new document.</summary>
 		public void r() { f.Reset(); }
-		protected internal override void PV(TextBuffer content) { r(); if (content.GetLength() > 0) { f.b(content.GetText()); f.S(); } }
+		protected internal override void OnResponseText(TextBuffer content) { r(); if (content.GetLength() > 0) { f.b(content.GetText()); f.S(); } }
 		/// <summary>Moves to path; throws when it is not there.</summary>
 		public void b(string path) { f.Reader.ValidateXPath(path); }
 		/// <summary>Moves to path when it is there.</summary>
@@ -49,7 +49,7 @@ namespace CloudStorage {
 		/// <summary>The current element's name.</summary>
 		public string a() { return f.Reader.GetNodeValue(); }
 		/// <summary>The response is XML.</summary>
-		public bool n() { return iu().Contains("xml"); }
+		public bool n() { return ResponseContentType().Contains("xml"); }
 
 		// ---- the request ----
 		/// <summary>Starts an XML request body.</summary>

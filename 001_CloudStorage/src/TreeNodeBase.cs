@@ -91,7 +91,7 @@ namespace CloudStorage {
 		}
 
 		protected internal bool IsJsonContent() {
-			buffer.Set(iu());
+			buffer.Set(ResponseContentType());
 			return buffer.Contains("application/json");
 		}
 
@@ -99,7 +99,7 @@ namespace CloudStorage {
 		/// The content writer is reset before the empty check, so an empty body leaves no earlier
 		/// response behind. A non-empty body is parsed and the path is moved to "/json".
 		/// </summary>
-		protected internal override void PV(TextBuffer content)
+		protected internal override void OnResponseText(TextBuffer content)
 		{
 			this.ResetContentWriter();
 			if (content.Length() == 0) return;

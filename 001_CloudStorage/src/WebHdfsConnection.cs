@@ -29,7 +29,7 @@ namespace CloudStorage {
 			authMechanism = 0;
 			readLength = -1L;
 			recursiveDelete = true;
-			QM(3);
+			SetAuthScheme(3);
 			this.createPermission.Clear();
 			contentSummary.Reset(); // GetContentSummary results
 			delegationToken.Clear();
@@ -103,8 +103,8 @@ namespace CloudStorage {
 				this.createPermission.Set(line.GetValue());
 			}
 			else if (line.Is("HomeDir") && line.IsGet()) {
-				this.GetHomeDirectory(rdf);
-				return rdf.GetText();
+				this.GetHomeDirectory(scratchText);
+				return scratchText.GetText();
 			}
 			else if (line.Is("RecursiveDelete")) {
 				if (line.IsGet()) return recursiveDelete ? "True" : "False";
@@ -116,7 +116,7 @@ namespace CloudStorage {
 			return "";
 		}
 		public void AppendPath(string name, string value) {
-			this.Aj(customParams, name, value, false);
+			this.SetNameValue(customParams, name, value, false);
 		}
 		public void Append(string filePath) {
 			this.RequireValue(filePath, "FilePath must be specified when calling this method.", true);
@@ -141,15 +141,15 @@ namespace CloudStorage {
 		}
 		public void InvokeOperation(string httpMethod, string path, string op) {
 			RequireValue(op, "Op must be specified when calling this method.");
-			int method = Y(httpMethod, 1);
+			int method = GetMethodCode(httpMethod, 1);
 			if (method != 1 && method != 2 && method != 5 && method != 6) throw new ServiceException(202, "HttpMethod must be GET, POST, PUT, or DELETE.");
 			TextBuffer url = new TextBuffer();
 			BuildUrl(op, path, url);
 			SendTextRequest(url.GetText(), method, "");
 			if (base.IsJsonContent()) {
 				TextBuffer response = new TextBuffer();
-				eb(response);
-				PV(response);
+				ReadBodyText(response);
+				OnResponseText(response);
 			}
 		}
 		public void PathExists(string path) {
@@ -171,24 +171,24 @@ namespace CloudStorage {
 			this.RequireValue(sourcePaths, "SourceFilePaths must be specified when calling this method", true);
 			TextBuffer target = new TextBuffer();
 			StringList sources = new StringList();
-			if (Y("/", targetPath, 1) != 0) {
+			if (CompareStart("/", targetPath, 1) != 0) {
 				target.Append('/');
 			}
 			target.Append(targetPath);
-			g(sourcePaths, ",", sources, true, false, true);
+			SplitText(sourcePaths, ",", sources, true, false, true);
 			if (sources.GetCount() == 0) throw new ServiceException(202, "Invalid SourceFilePaths value; must contain at least one non-empty path.");
 			for (int i = 0; i < sources.GetCount(); i++) {
-				if (Y("/", sources.Get(i), 1) != 0) {
-					rdf.Set("/");
-					rdf.Append(sources.Get(i));
-					sources.Insert(i, rdf.GetText());
+				if (CompareStart("/", sources.Get(i), 1) != 0) {
+					scratchText.Set("/");
+					scratchText.Append(sources.Get(i));
+					sources.Insert(i, scratchText.GetText());
 				}
 			}
-			T(sources, ",", rdf);
+			T(sources, ",", scratchText);
 			TextBuffer url;
 			url = new TextBuffer();
 			BuildUrl("CONCAT", target.GetText(), url);
-			AddParam("sources", rdf.GetText());
+			AddParam("sources", scratchText.GetText());
 			SendTextRequest(url.GetText(), 2, ""); // POST
 		}
 		public void ListStatus(string path) {
@@ -200,13 +200,13 @@ namespace CloudStorage {
 		}
 		public string CreateDirectory(string dirPath) {
 			this.RequireValue(dirPath, "NewDirPath must be specified when calling this method.", true);
-			NormalizePath(dirPath, rdf);
+			NormalizePath(dirPath, scratchText);
 			TextBuffer url = new TextBuffer();
-			BuildUrl("MKDIRS", rdf.GetText(), url);
+			BuildUrl("MKDIRS", scratchText.GetText(), url);
 			AddParamIfSet("permission", this.createPermission.GetText());
 			SendTextRequest(url.GetText(), 5, ""); // PUT
 			CheckBooleanResult();
-			return rdf.GetText();
+			return scratchText.GetText();
 		}
 		public void Rename(string fromPath, string toPath) {
 			this.RequireValue(fromPath, "FromPath must be specified when calling this method.", true);
@@ -269,22 +269,22 @@ namespace CloudStorage {
 		}
 		public string CreateFile(string filePath) {
 			this.RequireValue(filePath, "NewFilePath must be specified when calling this method.", true);
-			NormalizePath(filePath, rdf);
-			UploadFile(rdf.GetText(), false, true);
-			return rdf.GetText();
+			NormalizePath(filePath, scratchText);
+			UploadFile(scratchText.GetText(), false, true);
+			return scratchText.GetText();
 		}
 		private void BuildUrl(string op, string path, TextBuffer url) {
 			TextBuffer encodedPath = new TextBuffer();
 			encodedPath.Set(path);
 			url.Set(baseUrl.GetText());
-			if (Y("/", path, 1) != 0) url.Append('/');
+			if (CompareStart("/", path, 1) != 0) url.Append('/');
 			url.AppendUrlEncoded(encodedPath.GetText());
 			url.Replace("%2F", "/");
 			AddParam("op", op);
 		}
 		private void NormalizePath(string path, TextBuffer result) {
 			result.Clear();
-			if (Y("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				result.Append('/');
 			}
 			result.Append(path);
@@ -300,7 +300,7 @@ namespace CloudStorage {
 				if (transferOffset > 0L) AddParamLong("offset", transferOffset);
 				if (readLength > -1L) AddParamLong("length", readLength);
 				SetFollowRedirects(true);
-				Qy(1);
+				SetResponseMode(1);
 				this.SendTextRequest(url.GetText(), 1, "", false); // GET
 			}
 			finally {
@@ -380,7 +380,7 @@ namespace CloudStorage {
 		}
 		private void ParseFileStatuses(string path) {
 			TextBuffer prefix = new TextBuffer();
-			if (Y("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				prefix.Append('/');
 			}
 			prefix.Append(path);
@@ -454,7 +454,7 @@ namespace CloudStorage {
 			if (Compare(op, "CREATE") == 0) method = 5; else if (Compare(op, "OPEN") == 0) method = 1;
 			BuildUrl(op, path, location);
 			if (Compare(op, "CREATE") == 0) {
-				AddParam("overwrite", this.rcr ? "true" : "false");
+				AddParam("overwrite", this.overwriteAllowed ? "true" : "false");
 				AddParamIfSet("permission", this.createPermission.GetText());
 			}
 			AddParam("noredirect", "true");
@@ -462,25 +462,25 @@ namespace CloudStorage {
 			if (!TryGetValue("/json/Location", location) || location.Length() == 0) throw new ServiceException(600, "Server didn't redirect to a data node.");
 		}
 		private void UploadFile(string path, bool append, bool allowTempFile) {
-			this.my();
+			this.ForgetUploadFile();
 			TextBuffer tempPath = new TextBuffer();
 			bool tempCreated = false;
-			long contentLength = eI(fileData);
-			if (allowTempFile && (contentLength > 0L || this.rcy != null) && this.mk()) {
-				ea(tempPath);
-				AB(tempPath.GetText(), true, fileData, this.rcy);
+			long contentLength = GetUploadSize(fileData);
+			if (allowTempFile && (contentLength > 0L || this.CurrentUploadStream != null) && this.EncryptionEnabled()) {
+				MakeTempFile(tempPath);
+				ApplyEncryption(tempPath.GetText(), true, fileData, this.CurrentUploadStream);
 				tempCreated = true;
-				contentLength = el(tempPath.GetText());
+				contentLength = GetFileSize(tempPath.GetText());
 			}
 			try {
 				this.N = true;
 				TextBuffer location = new TextBuffer();
 				this.ClearParams();
 				GetWriteLocation(path, append ? "APPEND" : "CREATE", location);
-				bool useFile = eh(tempPath.GetText());
+				bool useFile = SendsBufferedData(tempPath.GetText());
 				int method = (append ? 2 : 5);
 				this.redirected = true;
-				eS(contentLength);
+				SetUploadLength(contentLength);
 				if (useFile) {
 					WriteBody(location.GetText(), method, fileData.ToArray(), fileData.Length(), true);
 				}
@@ -490,8 +490,8 @@ namespace CloudStorage {
 			}
 			finally {
 				this.N = false;
-				this.mH();
-				if (tempCreated) this.eM(tempPath.GetText());
+				this.ClearUploadFile();
+				if (tempCreated) this.RemoveTempFile(tempPath.GetText());
 				EndWrite();
 			}
 		}
@@ -501,27 +501,27 @@ namespace CloudStorage {
 		}
 		private void ApplyAuthMechanism() {
 			if (authMechanism == 0 || authMechanism == 1) {
-				QM(3);
+				SetAuthScheme(3);
 			}
 			else if (authMechanism == 5) {
-				QM(6);
-				base.Nj(delegationToken.GetText());
+				SetAuthScheme(6);
+				base.SetAuthToken(delegationToken.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
-					QM(0);
+					SetAuthScheme(0);
 				}
 				else if (authMechanism == 3) {
-					QM(4);
+					SetAuthScheme(4);
 				}
 				else if (authMechanism == 4) {
-					QM(5);
+					SetAuthScheme(5);
 				}
 				else {
 					throw new ServiceException(202, "Unknown AuthMechanism.");
 				}
-				base.QQ(this.userName.GetText());
-				base.Qd(password.GetText());
+				base.SetAuthUser(this.userName.GetText());
+				base.SetAuthPassword(password.GetText());
 			}
 		}
 		private void AddCustomParams(bool skipExisting) {
@@ -578,19 +578,19 @@ namespace CloudStorage {
 			try {
 				BuildRequestUrl(url, requestUrl);
 				((StringUtil) this).C(ByteArrayHelper.fC(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
-				et(requestUrl.GetText());
-				C(data, 0, length);
-				D(method, finish);
+				SetRequestUrl(requestUrl.GetText());
+				SetPostData(data, 0, length);
+				PerformRequest(method, finish);
 			}
 			finally {
 				if (!this.N) ClearParams();
-				this.mS();
+				this.ClearPostData();
 				EndWrite();
 			}
 		}
 		protected internal override void EndWrite() {
 			this.redirected = false;
-			Qy(0);
+			SetResponseMode(0);
 			base.EndWrite();
 		}
 		protected internal override void ThrowRemoteException(TextBuffer response) {
