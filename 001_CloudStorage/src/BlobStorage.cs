@@ -636,7 +636,7 @@ namespace CloudStorage {
 			this.AddHeader ("x-ms-blob-type", scratchText.GetText ());
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			if (blobType == 1) {
-				base.Z ("x-ms-blob-content-length", pageBlobSize);
+				base.AddHeaderLong ("x-ms-blob-content-length", pageBlobSize);
 			}
 
 			if (sendMetadata) {
@@ -763,7 +763,7 @@ namespace CloudStorage {
 			BlobItem item = new BlobItem ();
 			this.FetchBlobHeaders (blob, this.snapshot.GetText (), item);
 			ReadCopyHeaders ();
-			appendedBlockCount = o (GetResponseHeader ("x-ms-blob-committed-block-count"));
+			appendedBlockCount = ParseLong (GetResponseHeader ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
 			blobs.Add ((object) item);
 			metadata.Clear ();
@@ -821,7 +821,7 @@ namespace CloudStorage {
 			CheckContainer ();
 			RequireValue (account.GetText (), "The Account property must be set before calling this method.");
 			RequireValue (accessKey.GetText (), "The AccessKey property must be set before calling this method.");
-			int identifierIndex = Jg (this.queryParameters, "si");
+			int identifierIndex = IndexOfParam (this.queryParameters, "si");
 			if (identifierIndex < 0 || GetLength (((NameValuePair) this.queryParameters [identifierIndex]).GetValue ()) == 0) {
 				RequireValue (permissions, "Permissions must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
 				RequireValue (expiryTime, "ExpiryTime must be specified when calling this method unless a non-empty \"si\" query parameter is present.");
@@ -965,7 +965,7 @@ namespace CloudStorage {
 			// is present. Otherwise it restarts on every call.
 			if (! storePrefixList || blobMarker.Length () == 0) this.prefixList.Clear ();
 			ParseBlobList ();
-			if (! x ("/EnumerationResults/NextMarker", blobMarker)) {
+			if (! TryRead ("/EnumerationResults/NextMarker", blobMarker)) {
 				blobMarker.Clear ();
 			}
 		}
@@ -1007,7 +1007,7 @@ namespace CloudStorage {
 			}
 
 			ParseContainerList ();
-			if (! x ("/EnumerationResults/NextMarker", containerMarker)) {
+			if (! TryRead ("/EnumerationResults/NextMarker", containerMarker)) {
 				containerMarker.Clear ();
 			}
 
@@ -1110,8 +1110,8 @@ namespace CloudStorage {
 					AddHeaderIfSet ("x-ms-blob-content-type", item.T ());
 				}
 
-				this.b ();
-				rdo.J ("BlockList", "");
+				this.StartXmlBody ();
+				xmlBody.Open ("BlockList", "");
 				TextBuffer elementName = new TextBuffer ();
 				for (int i = 0; i < blocks.Count; i ++) {
 					BlockEntry block = (BlockEntry) blocks [i];
@@ -1123,15 +1123,15 @@ namespace CloudStorage {
 					// directions.
 					if (this.encodeBlockIds) {
 						block.C (scratchText);
-						base.v (elementName.GetText (), scratchText.GetText ());
+						base.WriteElement (elementName.GetText (), scratchText.GetText ());
 					} else {
-						base.v (elementName.GetText (), block.p ());
+						base.WriteElement (elementName.GetText (), block.p ());
 					}
 				}
 
-				rdo.K ();
-				rdo.o ();
-				SendTextRequest (url.GetText (), 5, rdo.C ());
+				xmlBody.Close ();
+				xmlBody.CloseAll ();
+				SendTextRequest (url.GetText (), 5, xmlBody.GetText ());
 			} finally {
 				base.N = false;
 				ResetRequest ();
@@ -1177,7 +1177,7 @@ namespace CloudStorage {
 
 			this.SendTextRequest (url.GetText (), method, body, false);
 			this.StoreResponseBody (blobData, false);
-			if (base.n ()) {
+			if (base.IsXmlResponse ()) {
 				TextBuffer response = new TextBuffer ();
 				ReadBodyText (response);
 				OnResponseText (response);
@@ -1200,23 +1200,23 @@ namespace CloudStorage {
 				this.AddHeader ("x-ms-blob-public-access", publicAccess == 1 ? "blob" : "container");
 			}
 
-			this.b ();
-			rdo.J ("SignedIdentifiers", "");
+			this.StartXmlBody ();
+			xmlBody.Open ("SignedIdentifiers", "");
 			for (int i = 0; i < signedIdentifiers.Count; i ++) {
 				ConnectionInfo identifier = (ConnectionInfo) signedIdentifiers [i];
-				rdo.J ("SignedIdentifier", "");
-				base.v ("Id", identifier.GetServer ());
-				rdo.J ("AccessPolicy", "");
-				base.v ("Start", identifier.GetUser ());
-				base.v ("Expiry", identifier.GetPassword ());
-				base.v ("Permission", identifier.GetDatabase ());
-				rdo.K ();
-				rdo.K ();
+				xmlBody.Open ("SignedIdentifier", "");
+				base.WriteElement ("Id", identifier.GetServer ());
+				xmlBody.Open ("AccessPolicy", "");
+				base.WriteElement ("Start", identifier.GetUser ());
+				base.WriteElement ("Expiry", identifier.GetPassword ());
+				base.WriteElement ("Permission", identifier.GetDatabase ());
+				xmlBody.Close ();
+				xmlBody.Close ();
 			}
 
-			rdo.K ();
-			rdo.o ();
-			SendTextRequest (url.GetText (), 5, rdo.C ());
+			xmlBody.Close ();
+			xmlBody.CloseAll ();
+			SendTextRequest (url.GetText (), 5, xmlBody.GetText ());
 		}
 
 		public void UndeleteBlob (string blob) {
@@ -1289,14 +1289,14 @@ namespace CloudStorage {
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
 			if (! (newSize == - 1)) {
-				base.Z ("x-ms-blob-content-length", newSize);
+				base.AddHeaderLong ("x-ms-blob-content-length", newSize);
 			}
 
 			if (sequenceNumAction != 0) {
 				this.SequenceNumActionToString (sequenceNumAction, scratchText);
 				this.AddHeader ("x-ms-sequence-number-action", scratchText.GetText ());
 				if (! (sequenceNumAction < 2)) {
-					base.Z ("x-ms-blob-sequence-number", newSequenceNum);
+					base.AddHeaderLong ("x-ms-blob-sequence-number", newSequenceNum);
 				}
 			}
 
@@ -1490,20 +1490,20 @@ namespace CloudStorage {
 		}
 
 		private void ParseSignedIdentifiers () {
-			if (base.H ("/SignedIdentifiers")) {
-				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+			if (base.TryMoveTo ("/SignedIdentifiers")) {
+				for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 					ConnectionInfo identifier = new ConnectionInfo ();
-					e ("/SignedIdentifiers", i, "/Id");
+					MoveToChildPath ("/SignedIdentifiers", i, "/Id");
 					identifier.SetServer (this.S ());
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Expiry")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Expiry")) {
 						identifier.SetPassword (this.S ());
 					}
 
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Permission")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Permission")) {
 						identifier.SetDatabase (this.S ());
 					}
 
-					if (p ("/SignedIdentifiers", i, "/AccessPolicy/Start")) {
+					if (TryMoveToChildPath ("/SignedIdentifiers", i, "/AccessPolicy/Start")) {
 						identifier.SetUser (this.S ());
 					}
 
@@ -1525,7 +1525,7 @@ namespace CloudStorage {
 			item.W (GetResponseHeader ("Content-Disposition"));
 			item.r (GetResponseHeader ("Content-Encoding"));
 			item.D (GetResponseHeader ("Content-Language"));
-			item.q (o (GetResponseHeader ("Content-Length")));
+			item.q (ParseLong (GetResponseHeader ("Content-Length")));
 			item.S (GetResponseHeader ("Content-MD5"));
 			item.Z (GetResponseHeader ("Content-Type"));
 			item.JY (GetResponseHeader ("x-ms-creation-time"));
@@ -1538,7 +1538,7 @@ namespace CloudStorage {
 			item.Jf (snapshotTime);
 			item.JW (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
 			if (item.Lh () == 1) {
-				item.JB (o (GetResponseHeader ("x-ms-blob-sequence-number")));
+				item.JB (ParseLong (GetResponseHeader ("x-ms-blob-sequence-number")));
 			}
 
 		}
@@ -1549,112 +1549,112 @@ namespace CloudStorage {
 		/// </summary>
 		private void ParseBlobList () {
 			TextBuffer containerName = new TextBuffer ();
-			if (! K ("/EnumerationResults", "ContainerName", containerName)) {
+			if (! TryReadChild ("/EnumerationResults", "ContainerName", containerName)) {
 				containerName.CopyFrom (container);
 			}
 
-			base.b ("/EnumerationResults/Blobs");
-			int count = base.M ();
+			base.MoveTo ("/EnumerationResults/Blobs");
+			int count = base.CountChildren ();
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
-				D ("/EnumerationResults/Blobs", i);
-				if (Compare ("Blob", a ()) == 0) {
+				MoveToChild ("/EnumerationResults/Blobs", i);
+				if (Compare ("Blob", GetElementName ()) == 0) {
 					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
 					item.T (containerName.GetText ());
-					if (K (path.GetText (), "/Properties/AccessTier")) {
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTier")) {
 						item.Y (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/AccessTierChangeTime")) {
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTierChangeTime")) {
 						item.J (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/AccessTierInferred")) {
-						item.o (p ());
+					if (TryMoveTo (path.GetText (), "/Properties/AccessTierInferred")) {
+						item.o (ReadBool ());
 					}
 
-					if (K (path.GetText (), "/Properties/ArchiveStatus")) {
+					if (TryMoveTo (path.GetText (), "/Properties/ArchiveStatus")) {
 						item.g (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Cache-Control")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Cache-Control")) {
 						item.K (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Disposition")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Disposition")) {
 						item.W (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Encoding")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Encoding")) {
 						item.r (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Language")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Language")) {
 						item.D (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Length")) {
-						item.q (this.Z ());
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Length")) {
+						item.q (this.ReadLong ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-MD5")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Content-MD5")) {
 						item.S (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Content-Type")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Content-Type")) {
 						item.Z (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Creation-Time")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Creation-Time")) {
 						item.JY (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/Etag")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
 						item.JJ (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseStatus")) {
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
 						item.Jo (Compare ("locked", this.S ()) == 0);
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseDuration")) {
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
 						item.Jm (Compare ("infinite", this.S ()) == 0);
 					}
 
-					if (K (path.GetText (), "/Properties/LeaseState")) {
+					if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
 						item.JV (this.ParseLeaseState (this.S ()));
 					}
 
-					if (K (path.GetText (), "/Properties/RemainingRetentionDays")) {
+					if (TryMoveTo (path.GetText (), "/Properties/RemainingRetentionDays")) {
 						item.JX (base.C ());
 					}
 
-					if (K (path.GetText (), "/Properties/Last-Modified")) {
+					if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
 						item.Jg (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 					}
 
-					if (K (path.GetText (), "/Name")) {
+					if (TryMoveTo (path.GetText (), "/Name")) {
 						item.JK (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
-						item.JB (this.Z ());
+					if (TryMoveTo (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
+						item.JB (this.ReadLong ());
 					}
 
-					if (K (path.GetText (), "/Snapshot")) {
+					if (TryMoveTo (path.GetText (), "/Snapshot")) {
 						item.Jf (this.S ());
 					}
 
-					if (K (path.GetText (), "/Deleted")) {
-						item.Jc (p ());
+					if (TryMoveTo (path.GetText (), "/Deleted")) {
+						item.Jc (ReadBool ());
 					}
 
-					if (K (path.GetText (), "/Properties/DeletedTime")) {
+					if (TryMoveTo (path.GetText (), "/Properties/DeletedTime")) {
 						item.JT (this.S ());
 					}
 
-					if (K (path.GetText (), "/Properties/BlobType")) {
+					if (TryMoveTo (path.GetText (), "/Properties/BlobType")) {
 						item.JW (this.ParseBlobType (this.S ()));
 					}
 
@@ -1662,21 +1662,21 @@ namespace CloudStorage {
 					FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
-					if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
+					if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 						path.Set (base.I ());
-						int metadataCount = base.M ();
+						int metadataCount = base.CountChildren ();
 						for (int j = 1; ! (j > metadataCount); j ++) {
-							D (path.GetText (), j);
-							if (Compare ("x-ms-invalid-name", a ()) != 0) {
-								FireMetadataList (item.a (), item.Ln (), item.LU (), a (), this.S ());
+							MoveToChild (path.GetText (), j);
+							if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
+								FireMetadataList (item.a (), item.Ln (), item.LU (), GetElementName (), this.S ());
 							}
 
 						}
 
 					}
 
-				} else if (Compare ("BlobPrefix", a ()) == 0) {
-					e ("/EnumerationResults/Blobs", i, "/Name");
+				} else if (Compare ("BlobPrefix", GetElementName ()) == 0) {
+					MoveToChildPath ("/EnumerationResults/Blobs", i, "/Name");
 					if (storePrefixList) {
 						this.prefixList.Add (this.S ());
 					}
@@ -1698,11 +1698,11 @@ namespace CloudStorage {
 		}
 
 		private void ParseBlocks (string path, int blockListType) {
-			if (base.H (path)) {
+			if (base.TryMoveTo (path)) {
 				// XML element indexes here start at 1.
-				for (int count = base.M (), i = 1; ! (i > count); i ++) {
+				for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 					BlockEntry block = new BlockEntry ();
-					e (path, i, "/Name");
+					MoveToChildPath (path, i, "/Name");
 					if (this.encodeBlockIds) {
 						scratchText.Set (this.S ());
 						scratchText.Base64Decode ();
@@ -1711,7 +1711,7 @@ namespace CloudStorage {
 						block.p (this.S ());
 					}
 
-					e (path, i, "/Size");
+					MoveToChildPath (path, i, "/Size");
 					block.U (base.C ());
 					block.b (blockListType);
 					blocks.Add ((object) block);
@@ -1738,58 +1738,58 @@ namespace CloudStorage {
 		}
 
 		private void ParseContainerList () {
-			base.b ("/EnumerationResults/Containers");
-			int count = base.M ();
+			base.MoveTo ("/EnumerationResults/Containers");
+			int count = base.CountChildren ();
 			TextBuffer path = new TextBuffer ();
 			for (int i = 1; ! (i > count); i ++) {
-				D ("/EnumerationResults/Containers", i);
+				MoveToChild ("/EnumerationResults/Containers", i);
 				path.Set (base.I ());
 				ContainerItem item = new ContainerItem ();
-				if (K (path.GetText (), "/Properties/Etag")) {
+				if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
 					item.x (this.S ());
 				}
 
-				if (K (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
-					item.I (p ());
+				if (TryMoveTo (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
+					item.I (ReadBool ());
 				}
 
-				if (K (path.GetText (), "/Properties/HasLegalHold")) {
-					item.M (p ());
+				if (TryMoveTo (path.GetText (), "/Properties/HasLegalHold")) {
+					item.M (ReadBool ());
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseStatus")) {
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
 					item.H (Compare ("locked", this.S ()) == 0);
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseDuration")) {
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
 					item.C (Compare ("infinite", this.S ()) == 0);
 				}
 
-				if (K (path.GetText (), "/Properties/LeaseState")) {
+				if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
 					item.K (this.ParseLeaseState (this.S ()));
 				}
 
-				if (K (path.GetText (), "/Properties/Last-Modified")) {
+				if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
 					item.a (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 				}
 
-				if (K (path.GetText (), "/Name")) {
+				if (TryMoveTo (path.GetText (), "/Name")) {
 					item.p (this.S ());
 				}
 
-				if (K (path.GetText (), "/Properties/PublicAccess")) {
+				if (TryMoveTo (path.GetText (), "/Properties/PublicAccess")) {
 					item.T (this.ParsePublicAccess (this.S ()));
 				}
 
 				containers.Add ((object) item);
 				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
-				if (listWithMetadata && K (path.GetText (), "/Metadata") && base.M () > 0) {
+				if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 					path.Set (base.I ());
-					int metadataCount = base.M ();
+					int metadataCount = base.CountChildren ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
-						D (path.GetText (), j);
-						if (Compare ("x-ms-invalid-name", a ()) != 0) {
-							FireMetadataList (item.S (), "", "", a (), this.S ());
+						MoveToChild (path.GetText (), j);
+						if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
+							FireMetadataList (item.S (), "", "", GetElementName (), this.S ());
 						}
 
 					}
@@ -1813,7 +1813,7 @@ namespace CloudStorage {
 		/// </summary>
 		private void ReadMetadataHeaders (ObjectList entries) {
 			TextBuffer headerName = new TextBuffer ();
-			ObjectList headers = ts ();
+			ObjectList headers = GetResponseHeaderList ();
 			for (int i = 0; i < headers.Count; i ++) {
 				ResponseHeader header = (ResponseHeader) headers [i];
 				headerName.Set (header.GetName ());
@@ -1832,15 +1832,15 @@ namespace CloudStorage {
 
 		private void ParsePageList () {
 			pageRanges.Clear ();
-			base.b ("/PageList");
-			for (int count = base.M (), i = 1; ! (i > count); i ++) {
+			base.MoveTo ("/PageList");
+			for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 				PageRange range = new PageRange ();
-				D ("/PageList", i);
-				range.x (Compare ("ClearRange", a ()) == 0);
-				e ("/PageList", i, "/Start");
-				range.I (this.Z ());
-				e ("/PageList", i, "/End");
-				range.M (this.Z ());
+				MoveToChild ("/PageList", i);
+				range.x (Compare ("ClearRange", GetElementName ()) == 0);
+				MoveToChildPath ("/PageList", i, "/Start");
+				range.I (this.ReadLong ());
+				MoveToChildPath ("/PageList", i, "/End");
+				range.M (this.ReadLong ());
 				pageRanges.Add ((object) range);
 			}
 
@@ -1978,7 +1978,7 @@ namespace CloudStorage {
 			autoAddBlocks = this.encodeBlockIds = true;
 			try {
 				TextBuffer blockId = new TextBuffer ();
-				er (blockId);
+				NewBlockId (blockId);
 				PutBlock (uploadBlobName.GetText (), blockId.GetText (), scratchText, buffer);
 				// rct counts the bytes already sent. UploadInBlocks compares it with the total
 				// size, and CreateBlob treats a positive value as an upload to continue.
@@ -2113,7 +2113,7 @@ namespace CloudStorage {
 				} else {
 					TextBuffer methodName = new TextBuffer ();
 					TextBuffer signature = new TextBuffer ();
-					J (method, methodName);
+					GetMethodName (method, methodName);
 					signer.W (account.GetText (), accessKey.GetText ());
 					signer.J (methodName.GetText (), url, pendingParams, pendingHeaders, signature);
 					base.SetAuthToken (signature.GetText ());
@@ -2205,7 +2205,7 @@ namespace CloudStorage {
 			try {
 				message.Format ("Server Error [%s]: ", new object[] {
 					errorCode});
-				message.Append (eu (GetStatusText ()));
+				message.Append (GetReasonPhrase (GetStatusText ()));
 			} catch (Exception) {
 			}
 
@@ -2226,31 +2226,31 @@ namespace CloudStorage {
 		/// </summary>
 		protected internal override void ThrowXmlError (TextBuffer response) {
 			TextBuffer message = new TextBuffer ();
-			base.r ();
+			base.ResetResponseTree ();
 			try {
-				base.f.b (response.GetText ());
-				base.f.S ();
-				base.b ("/Error/Code");
+				base.f.AppendText (response.GetText ());
+				base.f.Finish ();
+				base.MoveTo ("/Error/Code");
 				message.Format ("Server Error [%s]", new object[] {
 					this.S ()});
-				if (base.H ("/Error/Message")) {
+				if (base.TryMoveTo ("/Error/Message")) {
 					message.Append (": ");
 					message.Append (this.S ());
 				}
 
-				if (base.H ("/Error/Reason")) {
+				if (base.TryMoveTo ("/Error/Reason")) {
 					message.Append (" (Reason: ");
 					message.Append (this.S ());
 					message.Append (')');
 				}
 
-				if (base.H ("/Error/HeaderName")) {
+				if (base.TryMoveTo ("/Error/HeaderName")) {
 					message.Append (" (HeaderName: ");
 					message.Append (this.S ());
 					message.Append (')');
 				}
 
-				if (base.H ("/Error/QueryParameterName")) {
+				if (base.TryMoveTo ("/Error/QueryParameterName")) {
 					message.Append (" (QueryParameterName: ");
 					message.Append (this.S ());
 					message.Append (')');

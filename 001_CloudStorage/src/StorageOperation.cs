@@ -15,7 +15,7 @@ namespace CloudStorage {
 	/// Azure error header.</summary>
 	internal abstract class StorageOperation : StorageOperationBase {
 		protected internal new readonly XmlInput f;
-		protected internal readonly XmlBodyWriter rdo = new XmlBodyWriter();
+		protected internal readonly XmlBodyWriter xmlBody = new XmlBodyWriter();
 
 		protected StorageOperation(object owner, object settings) : base(owner, settings) { f = new XmlInput(new MarkupReader(null, this)); }
 
@@ -24,51 +24,51 @@ namespace CloudStorage {
 
 		// ---- the response tree ----
 		/// <summary>Starts a new document.</summary>
-		public void r() { f.Reset(); }
-		protected internal override void OnResponseText(TextBuffer content) { r(); if (content.GetLength() > 0) { f.b(content.GetText()); f.S(); } }
+		public void ResetResponseTree() { f.Reset(); }
+		protected internal override void OnResponseText(TextBuffer content) { ResetResponseTree(); if (content.GetLength() > 0) { f.AppendText(content.GetText()); f.Finish(); } }
 		/// <summary>Moves to path; throws when it is not there.</summary>
-		public void b(string path) { f.Reader.ValidateXPath(path); }
+		public void MoveTo(string path) { f.Reader.ValidateXPath(path); }
 		/// <summary>Moves to path when it is there.</summary>
-		public bool H(string path) { if (!f.Reader.HasXPathMatch(path)) return false; b(path); return true; }
-		public bool K(string path, string suffix) { return H(path + suffix); }
-		public bool K(string path, string name, TextBuffer result) { if (!H(path + "/" + name)) return false; result.SetText(S()); return true; }
-		public bool x(string path, TextBuffer result) { if (!H(path)) return false; result.SetText(S()); return true; }
+		public bool TryMoveTo(string path) { if (!f.Reader.HasXPathMatch(path)) return false; MoveTo(path); return true; }
+		public bool TryMoveTo(string path, string suffix) { return TryMoveTo(path + suffix); }
+		public bool TryReadChild(string path, string name, TextBuffer result) { if (!TryMoveTo(path + "/" + name)) return false; result.SetText(S()); return true; }
+		public bool TryRead(string path, TextBuffer result) { if (!TryMoveTo(path)) return false; result.SetText(S()); return true; }
 		/// <summary>Moves to the index-th child of path (1-based).</summary>
-		public void D(string path, int index) { b(path + "/[" + index + "]"); }
-		public void e(string path, int index, string suffix) { b(path + "/[" + index + "]" + suffix); }
-		public bool p(string path, int index, string suffix) { return H(path + "/[" + index + "]" + suffix); }
+		public void MoveToChild(string path, int index) { MoveTo(path + "/[" + index + "]"); }
+		public void MoveToChildPath(string path, int index, string suffix) { MoveTo(path + "/[" + index + "]" + suffix); }
+		public bool TryMoveToChildPath(string path, int index, string suffix) { return TryMoveTo(path + "/[" + index + "]" + suffix); }
 		/// <summary>The current element's text.</summary>
 		public new string S() { return f.Reader.GetAccumulatedText(); }
-		public bool p() { return string.Equals(S().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
+		public bool ReadBool() { return string.Equals(S().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
 		public new int C() { return (int)ByteArrayHelper.pK(S().Trim()); }
-		public long Z() { return ByteArrayHelper.pK(S().Trim()); }
+		public long ReadLong() { return ByteArrayHelper.pK(S().Trim()); }
 		/// <summary>The number of child elements of the current element.</summary>
-		public int M() { return f.Reader.GetNodeIndex(); }
+		public int CountChildren() { return f.Reader.GetNodeIndex(); }
 		/// <summary>The current element's path (with positions).</summary>
 		public new string I() { return f.Reader.GetCurrentAttributeValue(); }
 		/// <summary>The current element's name.</summary>
-		public string a() { return f.Reader.GetNodeValue(); }
+		public string GetElementName() { return f.Reader.GetNodeValue(); }
 		/// <summary>The response is XML.</summary>
-		public bool n() { return ResponseContentType().Contains("xml"); }
+		public bool IsXmlResponse() { return ResponseContentType().Contains("xml"); }
 
 		// ---- the request ----
 		/// <summary>Starts an XML request body.</summary>
-		public void b() { rdo.Start(); }
-		public void v(string name, string value) { rdo.Element(name, value); }
-		public void Z(string header, long value) { AddHeader(header, value.ToString()); }
-		public long o(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
+		public void StartXmlBody() { xmlBody.Start(); }
+		public void WriteElement(string name, string value) { xmlBody.Element(name, value); }
+		public void AddHeaderLong(string header, long value) { AddHeader(header, value.ToString()); }
+		public long ParseLong(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
 		/// <summary>A new block id (unique within the upload).</summary>
-		public void er(TextBuffer blockId) { blockId.SetText(Guid.NewGuid().ToString("N")); }
+		public void NewBlockId(TextBuffer blockId) { blockId.SetText(Guid.NewGuid().ToString("N")); }
 		/// <summary>The name of a method code.</summary>
-		public void J(int method, TextBuffer name) { string[] m = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" }; name.SetText(method > 0 && method < m.Length ? m[method] : "GET"); }
+		public void GetMethodName(int method, TextBuffer name) { string[] m = { "", "GET", "POST", "HEAD", "OPTIONS", "PUT", "DELETE", "PATCH" }; name.SetText(method > 0 && method < m.Length ? m[method] : "GET"); }
 		/// <summary>The reason phrase of the last status line.</summary>
-		public string eu(string statusCode) { string line = GetStatusLine(); int i = line.IndexOf(" " + statusCode + " "); return i < 0 ? line : line.Substring(i + statusCode.Length + 2); }
-		public int Jg(ObjectList list, string name) {
+		public string GetReasonPhrase(string statusCode) { string line = GetStatusLine(); int i = line.IndexOf(" " + statusCode + " "); return i < 0 ? line : line.Substring(i + statusCode.Length + 2); }
+		public int IndexOfParam(ObjectList list, string name) {
 			for (int i = 0; i < list.Count; i++) if (((NameValuePair)list[i]).GetName() == name) return i;
 			return -1;
 		}
 		/// <summary>The headers of the last response.</summary>
-		public ObjectList ts() {
+		public ObjectList GetResponseHeaderList() {
 			ObjectList list = new ObjectList();
 			foreach (string line in GetResponseHeaders().Split(new[] { "\r\n" }, StringSplitOptions.RemoveEmptyEntries)) {
 				int colon = line.IndexOf(':');
@@ -91,9 +91,9 @@ namespace CloudStorage {
 		public XmlInput(MarkupReader reader) { Reader = reader; Reset(); }
 		public void Reset() { Reader.ResetParser(); Reader.SetBuildTree(true); }
 		/// <summary>Adds text to the document.</summary>
-		public void b(string text) { Reader.AppendText(text); }
+		public void AppendText(string text) { Reader.AppendText(text); }
 		/// <summary>Ends the document (the tree is complete).</summary>
-		public void S() { Reader.FinishParse(false); }
+		public void Finish() { Reader.FinishParse(false); }
 	}
 
 	/// <summary>Writes an XML request body: J opens an element, K closes it, o ends the document, C gives the text.</summary>
@@ -101,11 +101,11 @@ namespace CloudStorage {
 		private readonly StringBuilder text = new StringBuilder();
 		private readonly System.Collections.Generic.Stack<string> open = new System.Collections.Generic.Stack<string>();
 		public void Start() { text.Clear(); open.Clear(); text.Append("<?xml version=\"1.0\" encoding=\"utf-8\"?>"); }
-		public void J(string name, string ns) { text.Append('<').Append(name); if (!string.IsNullOrEmpty(ns)) text.Append(" xmlns=\"").Append(Escape(ns)).Append('"'); text.Append('>'); open.Push(name); }
-		public void K() { if (open.Count > 0) text.Append("</").Append(open.Pop()).Append('>'); }
-		public void o() { while (open.Count > 0) K(); }
+		public void Open(string name, string ns) { text.Append('<').Append(name); if (!string.IsNullOrEmpty(ns)) text.Append(" xmlns=\"").Append(Escape(ns)).Append('"'); text.Append('>'); open.Push(name); }
+		public void Close() { if (open.Count > 0) text.Append("</").Append(open.Pop()).Append('>'); }
+		public void CloseAll() { while (open.Count > 0) Close(); }
 		public void Element(string name, string value) { text.Append('<').Append(name).Append('>').Append(Escape(value)).Append("</").Append(name).Append('>'); }
-		public string C() { return text.ToString(); }
+		public string GetText() { return text.ToString(); }
 		private static string Escape(string s) { return (s ?? "").Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("\"", "&quot;"); }
 	}
 
