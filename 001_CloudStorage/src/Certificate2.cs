@@ -1020,7 +1020,7 @@ namespace CloudStorage {
 						CertExtension extension = (CertExtension)extensions[index];
 						if ("2.5.29.15".Equals(extension.GetName()))
 						{
-							extensions.J(index);
+							extensions.RemoveItemAt(index);
 							break;
 						}
 					}

@@ -407,7 +407,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			if (coll.IsQuery()) return importCertStoreType.ToString();
 			importCertStoreType = coll.GetInt();
 		} else if (coll.Matches("CertCustomExtensionCount")) {
-			if (coll.IsQuery()) return customExtensions.C().ToString();
+			if (coll.IsQuery()) return customExtensions.GetCount().ToString();
 			int count;
 			customExtensions.Clear();
 			// Setting the count throws away every existing custom extension and replaces them with
@@ -416,24 +416,24 @@ internal sealed class CertificateManager: CharsetHolder {
 				customExtensions.Add(new CustomExtension());
 		} else if (coll.Matches("CertCustomExtensionCritical")) {
 			// Only the upper bound is checked here; a negative index is left to the list itself.
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			var wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
 			if (coll.IsQuery()) return wE.Critical().ToString();
 			wE.ChangeCritical(coll.GetBool());
 		} else if (coll.Matches("CertCustomExtensionOID")) {
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			var wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			var wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
 			if (coll.IsQuery()) return wE.Oid();
 			wE.SetOid(coll.GetValue());
 		} else if (coll.Matches("CertCustomExtensionValue")) {
-			if (coll.GetIndex() >= customExtensions.C())
+			if (coll.GetIndex() >= customExtensions.GetCount())
 				throw new ApiException(202, "Index out of Extensions boundary");
 
-			CustomExtension wE = (CustomExtension)customExtensions.C(coll.GetIndex());
+			CustomExtension wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
 			if (coll.IsQuery()) return StringUtil2.VW(wE.Value());
 			wE.ChangeValue(StringUtil2.Vx(coll.GetValue()));
 		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
@@ -571,7 +571,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Creating PFX certificate and setting it to the Certificate property.");
 				// Custom extensions, when any are defined, take priority over the extensions read
 				// from the currently loaded certificate.
-				byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+				byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, null, (certificate == null) ? null : certificate.PrivateKey(), (customExtensions.GetCount() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 				if (storeType == 1 || storeType == 0) {
 					LogInfo("Adding newly created certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -619,7 +619,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					"\n\tSignature Algorithm: " + signatureAlgorithm);
 		if (storeType == 0 || storeType == 1) {
 			LogInfo("Issuing certificate and setting it to the Certificate property.");
-			byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.C() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
+			byte[] certData = ChainValidator.CreateCertificate(sa, j, password, validityOffset, validityTime, certificate, certificate.PrivateKey(), (customExtensions.GetCount() > 0) ? customExtensions : GetChainCertificates(), keyLength, signatureAlgorithm, publicKeyAlgorithm);
 
 			LogInfo("Adding newly issued certificate into Windows " + ((storeType == 1) ? "machine" : "user") + " store.");
 
@@ -902,7 +902,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			// Every extension becomes one entry, and they are all gathered into a single
 			// extension-request attribute (PKCS#9 OID 1.2.840.113549.1.9.14). When there are none,
 			// the attribute is left out completely.
-			for (int i = 0; i < certExtensions.C(); i++) {
+			for (int i = 0; i < certExtensions.GetCount(); i++) {
 				CustomExtension extension = (CustomExtension)certExtensions[i];
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.OpenEntry();
@@ -1198,8 +1198,8 @@ internal sealed class CertificateManager: CharsetHolder {
 			try {
 				provider.Login(StringUtil2.Vm(storeContent), password);
 				ObjectList2 certs = provider.Certificates();
-				for (int i = 0; i < certs.C(); i++) {
-					CertificateHandle cert = (CertificateHandle)certs.C(i);
+				for (int i = 0; i < certs.GetCount(); i++) {
+					CertificateHandle cert = (CertificateHandle)certs.ItemAt(i);
 					WriteCertListEntry(cert.StoreData(), cert.SubjectName(), cert.IssuerName(), cert.SerialNumber(), cert.PrivateKeyAvailable());
 				}
 			} finally {
@@ -1540,13 +1540,13 @@ internal sealed class CertificateManager: CharsetHolder {
 	/// unknown OIDs are appended, as non-critical extensions.
 	/// </summary>
 	private void SetExtension(string oid, byte[] value) {
-		for (int i = 0; i < customExtensions.C(); i++) {
-			CustomExtension extension = (CustomExtension)customExtensions.H(i);
+		for (int i = 0; i < customExtensions.GetCount(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.GetAt(i);
 			if (oid.Equals(extension.Oid())) {
 				if (value == null || value.Length == 0)
-					customExtensions.a(i);
+					customExtensions.RemoveAt(i);
 				else
-					((CustomExtension)customExtensions.C(i)).ChangeValue(value);
+					((CustomExtension)customExtensions.ItemAt(i)).ChangeValue(value);
 				return;
 			}
 		}
@@ -1555,8 +1555,8 @@ internal sealed class CertificateManager: CharsetHolder {
 	}
 
 	private byte[] GetExtension(string oid) {
-		for (int i = 0; i < customExtensions.C(); i++) {
-			CustomExtension extension = (CustomExtension)customExtensions.C(i);
+		for (int i = 0; i < customExtensions.GetCount(); i++) {
+			CustomExtension extension = (CustomExtension)customExtensions.ItemAt(i);
 			if (oid.Equals(extension.Oid()))
 				return extension.Value();
 		}

@@ -318,8 +318,8 @@ namespace CloudStorage {
 		public static byte[] CreateCertificate(string subject, int serial, string password, int validityOffset, int validityDays, CertificateHandle issuer, PrivateKeyInfo key, ObjectList2 extensions, int keyLength, string signatureAlgorithm, string publicKeyAlgorithm) {
 			var list = new List<byte[]>();
 			if (extensions != null)
-				for (int i = 0; i < extensions.C(); i++) {
-					CustomExtension e = (CustomExtension)extensions.C(i);
+				for (int i = 0; i < extensions.GetCount(); i++) {
+					CustomExtension e = (CustomExtension)extensions.ItemAt(i);
 					if (!string.IsNullOrEmpty(e.Oid()) && e.Value() != null && e.Value().Length > 0) list.Add(ExtensionDer(e.Oid(), e.Value(), e.Critical()));
 				}
 			PrivateKeyInfo subjectKey = issuer == null && key != null ? key : NewKey(publicKeyAlgorithm, keyLength);
@@ -331,7 +331,7 @@ namespace CloudStorage {
 		/// <summary>A certificate request (PKCS#10) of a key and subject, with attributes (CsrRequestAttribute).</summary>
 		public static CertificateSubject CreateRequest(PrivateKeyInfo key, string subject, string signatureAlgorithm, ObjectList2 attributes) {
 			var attrs = new List<byte[]>();
-			for (int i = 0; attributes != null && i < attributes.C(); i++) attrs.Add(((CsrRequestAttribute)attributes.C(i)).Encode());
+			for (int i = 0; attributes != null && i < attributes.GetCount(); i++) attrs.Add(((CsrRequestAttribute)attributes.ItemAt(i)).Encode());
 			byte[] info = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[1]), NameDer(subject), PublicKeyDer(key), Asn1Node.Encode(0xa0, Asn1Node.Concat(attrs.ToArray())));
 			return new CertificateSubject(Signed(info, key, HashName(signatureAlgorithm)));
 		}

@@ -16,7 +16,7 @@ namespace CloudStorage
 
             // Find last cert related to server cert
             ChainElement currCert = (ChainElement)certs[0];
-            certs.a(0);
+            certs.RemoveAt(0);
             newCerts.Add(currCert);
 
             while (true)
@@ -25,7 +25,7 @@ namespace CloudStorage
                 if (nextCert != null)
                 {
                     currCert = nextCert;
-                    newCerts.C(currCert, 0);
+                    newCerts.Insert(currCert, 0);
                     certs.Remove(nextCert);
                 }
                 else
@@ -68,7 +68,7 @@ namespace CloudStorage
                     string currCertSubject = NameHex(currCert.Record.Tbs.Subject.Der);
                     if (currIssuerName.Equals(currCertSubject))
                     {
-                        certs.a(i);
+                        certs.RemoveAt(i);
                         return currCert;
                     }
                 }
@@ -81,7 +81,7 @@ namespace CloudStorage
                     string currCertIssuerName = NameHex(currCert.Record.Tbs.Issuer.Der);
                     if (currSubject.Equals(currCertIssuerName))
                     {
-                        certs.a(i);
+                        certs.RemoveAt(i);
                         return currCert;
                     }
                 }
@@ -105,13 +105,13 @@ namespace CloudStorage
 
                 if (Headers != null)
                 {
-                    for (int i = 0; i < Headers.C(); i += 2)
+                    for (int i = 0; i < Headers.GetCount(); i += 2)
                     {
-                        string currHeader = (string)Headers.C(i);
+                        string currHeader = (string)Headers.ItemAt(i);
                         if (StringUtil2.EqualsIgnoreCase(currHeader, "Content-Type"))
-                            req.ContentType = (string)Headers.C(i + 1);
+                            req.ContentType = (string)Headers.ItemAt(i + 1);
                         else
-                            req.Headers.Add((string)Headers.C(i), (string)Headers.C(i + 1));
+                            req.Headers.Add((string)Headers.ItemAt(i), (string)Headers.ItemAt(i + 1));
                     }
                 }
 

@@ -176,8 +176,8 @@ namespace CloudStorage {
 				string path = StringUtil2.Vm(store).Trim();
 				provider.Login(path, password);
 				ObjectList2 certs = provider.Certificates();
-				for (int i = 0; i < certs.C() && entry == null; i++) {
-					CertificateHandle c = (CertificateHandle)certs.C(i);
+				for (int i = 0; i < certs.GetCount() && entry == null; i++) {
+					CertificateHandle c = (CertificateHandle)certs.ItemAt(i);
 					if (subject == "*" || subject.Length == 0 || string.Equals(c.SubjectName(), subject, StringComparison.OrdinalIgnoreCase)) entry = c.entry;
 				}
 				if (entry == null) throw new ApiException(271, "Certificate not found: " + subject);
@@ -227,9 +227,9 @@ namespace CloudStorage {
 		private void SetExtension(string oid, byte[] value) {
 			if (!writable) throw new ApiException(202, "The certificate cannot be modified.");
 			ObjectList2 list = Extensions();
-			for (int i = 0; i < list.C(); i++)
-				if (((CustomExtension)list.C(i)).Oid() == oid) {
-					if (value == null) list.a(i); else ((CustomExtension)list.C(i)).ChangeValue(value);
+			for (int i = 0; i < list.GetCount(); i++)
+				if (((CustomExtension)list.ItemAt(i)).Oid() == oid) {
+					if (value == null) list.RemoveAt(i); else ((CustomExtension)list.ItemAt(i)).ChangeValue(value);
 					return;
 				}
 			if (value != null) list.Add(new CustomExtension(oid, value, oid == "2.5.29.15"));

@@ -250,7 +250,7 @@ namespace CloudStorage {
                     query.Append('(');
                     query.Append(param.GetValue());
                     query.Append(')');
-                    icp.a(index);
+                    icp.RemoveAt(index);
                 }
                 index--;
             }

@@ -578,10 +578,10 @@ namespace CloudStorage
                 var status = (string) headers[index + 1];
                 // The value is removed before the name, so the name's index is still valid when it
                 // is removed.
-                headers.a(index + 1);
-                headers.a(index);
-                headers.C(":status", 0);
-                headers.C(status, 1);
+                headers.RemoveAt(index + 1);
+                headers.RemoveAt(index);
+                headers.Insert(":status", 0);
+                headers.Insert(status, 1);
             }
         }
 

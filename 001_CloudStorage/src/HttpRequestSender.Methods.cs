@@ -26,11 +26,11 @@ namespace CloudStorage
 			int index = this.IndexOfCookie(cookie);
 			if (index != -1)
 			{
-				this.cookieJar.v(cookie, index);
+				this.cookieJar.SetAt(cookie, index);
 			}
 			else if (this.cookieIndex == -1 || this.cookieJar.Count < this.cookieIndex)
 			{
-				this.cookieJar.I(cookie);
+				this.cookieJar.Push(cookie);
 			}
 			// The cookie event fires even when the cookie was not stored.
 			this.LogRequest(cookie.H(), cookie.q(), cookie.a(), cookie.n(), cookie.U(), cookie.e());
@@ -128,11 +128,11 @@ namespace CloudStorage
 			int index = this.IndexOfCookie(cookie);
 			if (index == -1)
 			{
-				this.cookieJar.I(cookie);
+				this.cookieJar.Push(cookie);
 			}
 			else
 			{
-				this.cookieJar.v(cookie, index);
+				this.cookieJar.SetAt(cookie, index);
 			}
 		}
 

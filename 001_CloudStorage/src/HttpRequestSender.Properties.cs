@@ -906,7 +906,7 @@ namespace CloudStorage
 			// A null slot is filled with a new Cookie, so GetCookie never returns null for a valid
 			// index.
 			if (this.cookieJar[index] == null)
-				this.cookieJar.v(new Cookie(), index);
+				this.cookieJar.SetAt(new Cookie(), index);
 		}
 
 		public ObjectList2 GetResponseHeaders()
@@ -1097,11 +1097,11 @@ namespace CloudStorage
 			// it, yet FireHeader still runs for every header.
 			if (name.Length == 0 && (this.lastCookieIndex == -1 || this.ExtraHeaders.Count <= this.lastCookieIndex))
 			{
-				((MetadataEntry)this.ExtraHeaders.l()).H(value); //continuation line
+				((MetadataEntry)this.ExtraHeaders.Peek()).H(value); //continuation line
 			}
 			else if (this.lastCookieIndex == -1 || this.ExtraHeaders.Count < this.lastCookieIndex)
 			{
-				this.ExtraHeaders.I(new MetadataEntry(name, value));
+				this.ExtraHeaders.Push(new MetadataEntry(name, value));
 			}
 			this.FireHeader(name, value);
 		}

@@ -304,7 +304,7 @@ namespace CloudStorage {
 			for (int index = 0; index < cookieJar.Count; index++) {
 				var header = (Cookie) cookieJar[index];
 				if (header.T()) {
-					headerList.I(header);
+					headerList.Push(header);
 				}
 			}
 			cookieJar = headerList;

@@ -917,7 +917,7 @@ internal sealed class MarkupReader : StringUtil {
 
     if (strictMode) {
       this.namespaceScope.p();
-      elementStack.e(elementName);
+      elementStack.Push(elementName);
     }
   }
   private void ReadAttributeName() {
@@ -1062,10 +1062,10 @@ internal sealed class MarkupReader : StringUtil {
       if (strictMode) {
         // In strict mode the end tag must match the most recent open name, or the parse fails with
         // code 201.
-        if (elementStack.C() || !tagName.Equals(elementStack.p())) {
+        if (elementStack.IsEmpty() || !tagName.Equals(elementStack.Peek())) {
           throw (new ServiceException(201, "Unbalanced element tag: " + tagName));
         }
-        elementStack.J(elementStack.Count - 1);
+        elementStack.RemoveItemAt(elementStack.Count - 1);
         // Each binding of the closing scope is reported as ended before the scope is popped.
         IList<NamespaceBinding> scopeBindings = namespaceScope.v();
         if (scopeBindings != null) {

@@ -11,24 +11,24 @@ namespace CloudStorage {
 		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 
 		public void Add(object item) { items.Add(item); }
-		public void I(object item) { items.Add(item); }
-		public object H(int index) { return items[index]; }
+		public void Push(object item) { items.Add(item); }
+		public object GetAt(int index) { return items[index]; }
 		/// <summary>Inserts item at index.</summary>
-		public void C(object item, int index) { items.Insert(index, item); }
+		public void Insert(object item, int index) { items.Insert(index, item); }
 		/// <summary>Replaces the item at index.</summary>
-		public void v(object item, int index) { items[index] = item; }
-		public void a(int index) { items.RemoveAt(index); }
+		public void SetAt(object item, int index) { items[index] = item; }
+		public void RemoveAt(int index) { items.RemoveAt(index); }
 		public void Remove(object item) { items.Remove(item); }
 		public int IndexOf(object item) { return items.IndexOf(item); }
 		public void Clear() { items.Clear(); }
 		/// <summary>True when the list is empty.</summary>
-		public bool v() { return items.Count == 0; }
+		public bool IsEmpty() { return items.Count == 0; }
 		/// <summary>The last item (null when empty).</summary>
-		public object l() {
+		public object Peek() {
 			return items.Count == 0 ? null : items[items.Count - 1];
 		}
-		public int C() { return items.Count; }
-		public object C(int index) { return items[index]; }
+		public int GetCount() { return items.Count; }
+		public object ItemAt(int index) { return items[index]; }
 	}
 
 	/// <summary>The sync family's object list (also a stack: e pushes, p pops, C tests for empty).</summary>
@@ -40,14 +40,14 @@ namespace CloudStorage {
 		public IEnumerator GetEnumerator() { return items.GetEnumerator(); }
 
 		public void Add(object item) { items.Add(item); }
-		public void e(object item) { items.Add(item); }
+		public void Push(object item) { items.Add(item); }
 		public void Insert(object item, int index) { items.Insert(index, item); }
 		public void RemoveAt(int index) { items.RemoveAt(index); }
-		public void J(int index) { items.RemoveAt(index); }
+		public void RemoveItemAt(int index) { items.RemoveAt(index); }
 		public void Clear() { items.Clear(); }
-		public bool C() { return items.Count == 0; }
+		public bool IsEmpty() { return items.Count == 0; }
 		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with J.</summary>
-		public object p() { return items.Count == 0 ? null : items[items.Count - 1]; }
+		public object Peek() { return items.Count == 0 ? null : items[items.Count - 1]; }
 		public Array ToArray(Type type) { return items.ToArray(type); }
 	}
 }

@@ -651,7 +651,7 @@ namespace CloudStorage
 								QuicStream candidate = (QuicStream)sendStreams[i];
 								if (candidate.W() == stream.W())
 								{
-									sendStreams.a(i);
+									sendStreams.RemoveAt(i);
 									break;
 								}
 							}
@@ -1064,7 +1064,7 @@ namespace CloudStorage
 				if (frame is AckFrame2)
 				{
 					ack = (AckFrame2)frame;
-					pendingFrames.a(index);
+					pendingFrames.RemoveAt(index);
 					break;
 				}
 			}
@@ -1090,7 +1090,7 @@ namespace CloudStorage
 				{
 					if (frames[i] is AckFrame2)
 					{
-						frames.a(i);
+						frames.RemoveAt(i);
 						break;
 					}
 				}
@@ -1105,7 +1105,7 @@ namespace CloudStorage
 			}
 
 			QuicPacket packet = (QuicPacket)sentPackets[index];
-			sentPackets.a(index);
+			sentPackets.RemoveAt(index);
 			await TransmitPacketAsync(packet);
 			return true;
 		}
@@ -1147,7 +1147,7 @@ namespace CloudStorage
 				if (size + frameSize > maxSize) break;
 				frames.Add(frame);
 				size += frameSize;
-				pendingFrames.a(index);
+				pendingFrames.RemoveAt(index);
 				if (ackOnly) break;
 			}
 
@@ -1177,7 +1177,7 @@ namespace CloudStorage
 
 					// The chosen stream is moved out of the rotation and re-added at the end
 					// below, which gives round-robin order across streams.
-					sendStreams.a(streamIndex);
+					sendStreams.RemoveAt(streamIndex);
 					StreamFrame2 streamFrame = stream.T(maxSize - size);
 					if (streamFrame != null)
 					{
@@ -1682,7 +1682,7 @@ namespace CloudStorage
 			for (int i = sentPackets.Count - 1; i >= 0; i--)
 			{
 				QuicPacket packet = (QuicPacket)sentPackets[i];
-				if (packet.uh() == space) sentPackets.a(i);
+				if (packet.uh() == space) sentPackets.RemoveAt(i);
 			}
 
 			if (space == 0)

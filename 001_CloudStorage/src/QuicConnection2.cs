@@ -702,7 +702,7 @@ namespace CloudStorage
                                 QuicStream queuedStream = (QuicStream)streamsToSend[k];
                                 if (queuedStream.W() == stoppedStream.W())
                                 {
-                                    streamsToSend.a(k);
+                                    streamsToSend.RemoveAt(k);
                                     break;
                                 }
                             }
@@ -1116,7 +1116,7 @@ namespace CloudStorage
                 if (frame is AckFrame2)
                 {
                     ack = (AckFrame2)frame;
-                    pendingFrames.a(index);
+                    pendingFrames.RemoveAt(index);
                     break;
                 }
             }
@@ -1148,7 +1148,7 @@ namespace CloudStorage
                 {
                     if (frames[k] is AckFrame2)
                     {
-                        frames.a(k);
+                        frames.RemoveAt(k);
                         break;
                     }
                 }
@@ -1166,7 +1166,7 @@ namespace CloudStorage
             }
 
             packet = (QuicPacket)pendingPackets[index];
-            pendingPackets.a(index);
+            pendingPackets.RemoveAt(index);
             SendPacket(packet);
             return true;
         }
@@ -1215,7 +1215,7 @@ namespace CloudStorage
 
                 frames.Add(frame);
                 size = size + frameSize;
-                pendingFrames.a(index);
+                pendingFrames.RemoveAt(index);
                 if (ackOnly)
                 {
                     break;
@@ -1261,7 +1261,7 @@ namespace CloudStorage
                     // The stream is removed before its frame is built. It is added back at the
                     // tail only if it still has data or close frames left, which rotates streams
                     // round-robin.
-                    streamsToSend.a(streamIndex);
+                    streamsToSend.RemoveAt(streamIndex);
                     int available = maxSize - size;
                     StreamFrame2 streamFrame = stream.T(available);
                     if (streamFrame != null)
@@ -1776,7 +1776,7 @@ namespace CloudStorage
             {
                 QuicPacket packet = (QuicPacket)pendingPackets[index];
                 if (packet.uh() == level)
-                    pendingPackets.a(index);
+                    pendingPackets.RemoveAt(index);
             }
 
             if (level == 0)

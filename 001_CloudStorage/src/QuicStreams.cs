@@ -384,7 +384,7 @@ namespace CloudStorage {
 			streams.Remove(streamId);
 			removed.Add(streamId);
 			for (int i = 0; i < order.Count; i++) {
-				if (order[i] == stream) { order.a(i); break; }
+				if (order[i] == stream) { order.RemoveAt(i); break; }
 			}
 		}
 

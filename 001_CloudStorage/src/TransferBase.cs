@@ -1382,7 +1382,7 @@ namespace CloudStorage {
 
     protected internal void RemoveHeader(ObjectList2 headers, string name) {
       int index = FindHeaderIndex(headers, name);
-      if (index >= 0) headers.a(index);
+      if (index >= 0) headers.RemoveAt(index);
     }
 
     protected internal bool HasFlag(int value, int flag) {

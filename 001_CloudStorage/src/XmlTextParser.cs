@@ -1085,7 +1085,7 @@ namespace CloudStorage {
       attributeName = "";
       if (strict) {
         namespaceScope.C();
-        ElementStack.I(elementName);
+        ElementStack.Push(elementName);
       }
     }
     private void EndAttributeName() {
@@ -1225,10 +1225,10 @@ namespace CloudStorage {
         OnEndElement(qualified.Q, qualified.iqm, name, selfClosing);
         if (buildDom && parent != null) Current = parent;
         if (strict) {
-          if (ElementStack.v() || !name.Equals(ElementStack.l())) {
+          if (ElementStack.IsEmpty() || !name.Equals(ElementStack.Peek())) {
             throw new ApiException(201, "Unbalanced element tag: " + name);
           }
-          ElementStack.a(ElementStack.Count - 1);
+          ElementStack.RemoveAt(ElementStack.Count - 1);
           IList<NamespaceDeclaration> declarations = namespaceScope.J();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {
@@ -1281,10 +1281,10 @@ namespace CloudStorage {
         await OnEndElementAsync(qualified.Q, qualified.iqm, name, selfClosing);
         if (buildDom && parent != null) Current = parent;
         if (strict) {
-          if (ElementStack.v() || !name.Equals(ElementStack.l())) {
+          if (ElementStack.IsEmpty() || !name.Equals(ElementStack.Peek())) {
             throw new ApiException(201, "Unbalanced element tag: " + name);
           }
-          ElementStack.a(ElementStack.Count - 1);
+          ElementStack.RemoveAt(ElementStack.Count - 1);
           IList<NamespaceDeclaration> declarations = namespaceScope.J();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {

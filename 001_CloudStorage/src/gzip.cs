@@ -342,10 +342,10 @@ namespace CloudStorage
         public override int ReadByte()
         {
             int result;
-            if (chunks.C() <= 0)
+            if (chunks.GetCount() <= 0)
                 result = -1;
             else
-                result = ((byte[])chunks.C(0))[0];
+                result = ((byte[])chunks.ItemAt(0))[0];
             return result;
         }
 
@@ -382,10 +382,10 @@ namespace CloudStorage
             {
                 lock (syncRoot)
                 {
-                    if (chunks.C() > 0)
+                    if (chunks.GetCount() > 0)
                     {
-                        byte[] chunk = (byte[])chunks.C(0);
-                        chunks.a(0);
+                        byte[] chunk = (byte[])chunks.ItemAt(0);
+                        chunks.RemoveAt(0);
                         queued = queued - chunk.Length;
                         byte[] sizeLine = StringUtil2.Vu(StringUtil2.Va(chunk.Length) + "\r\n");
                         connection.d(sizeLine, 0, sizeLine.Length, 1);
@@ -450,13 +450,13 @@ namespace CloudStorage
             {
                 while (!closed && total < count)
                 {
-                    if (chunks.C() > 0)
+                    if (chunks.GetCount() > 0)
                     {
-                        byte[] chunk = (byte[])chunks.C(0);
+                        byte[] chunk = (byte[])chunks.ItemAt(0);
                         int remaining = count - total;
                         if (!(chunk.Length > remaining))
                         {
-                            chunks.a(0);
+                            chunks.RemoveAt(0);
                             MonotonicClock.BlockCopy(chunk, 0, buffer, offset, chunk.Length);
                             total += chunk.Length;
                             offset += chunk.Length;
@@ -466,7 +466,7 @@ namespace CloudStorage
                             MonotonicClock.BlockCopy(chunk, 0, buffer, offset, remaining);
                             total += remaining;
                             offset += remaining;
-                            chunks.v(StringUtil2.Copy(chunk, remaining, chunk.Length - remaining), 0);
+                            chunks.SetAt(StringUtil2.Copy(chunk, remaining, chunk.Length - remaining), 0);
                         }
                     }
                     else

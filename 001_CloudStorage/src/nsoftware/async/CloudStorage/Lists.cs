@@ -26,9 +26,9 @@ namespace nsoftware.async.CloudStorage {
 		public bool Contains(T item) { return IndexOf(item) >= 0; }
 		public void CopyTo(T[] array, int index) { for (int i = 0; i < items.Count; i++) array[index + i] = this[i]; }
 		public int IndexOf(T item) { return items.IndexOf(unwrap(item)); }
-		public void Insert(int index, T item) { CheckWritable(); items.C(unwrap(item), index); }
+		public void Insert(int index, T item) { CheckWritable(); items.Insert(unwrap(item), index); }
 		public bool Remove(T item) { int i = IndexOf(item); if (i >= 0) RemoveAt(i); return i >= 0; }
-		public void RemoveAt(int index) { CheckWritable(); items.a(index); }
+		public void RemoveAt(int index) { CheckWritable(); items.RemoveAt(index); }
 		public IEnumerator<T> GetEnumerator() { for (int i = 0; i < items.Count; i++) yield return this[i]; }
 		IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 	}
