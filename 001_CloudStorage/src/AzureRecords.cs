@@ -4,10 +4,10 @@ namespace CloudStorage {
 		private string name = "";
 		private string value = "";
 
-		public string v() { return name; }
-		public void K(string text) { name = text ?? ""; }
-		public string D() { return value; }
-		public void r(string text) { value = text ?? ""; }
+		public string GetName() { return name; }
+		public void SetName(string text) { name = text ?? ""; }
+		public string GetValue() { return value; }
+		public void SetValue(string text) { value = text ?? ""; }
 	}
 
 	/// <summary>A block of a block list: its id (message) and list type (code: 0 committed, 1 uncommitted, 2 latest).</summary>

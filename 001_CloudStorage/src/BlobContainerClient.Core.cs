@@ -377,8 +377,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   public async Task AddBlockEntryAsync(string name, string value)
   {
     HeaderEntry entry = new HeaderEntry();
-    entry.K(name);
-    entry.r(value);
+    entry.SetName(name);
+    entry.SetValue(value);
     requestHeaders.Add(entry);
   }
 

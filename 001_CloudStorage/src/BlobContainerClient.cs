@@ -294,12 +294,12 @@ namespace CloudStorage {
       TextBuffer2 name = new TextBuffer2();
       for (int index = 0; index < metadata.Count; index++) {
         item = (HeaderEntry)metadata[index];
-        name.Set(item.v());
+        name.Set(item.GetName());
         if (!name.StartsWith("x-ms-meta-")) {
           name.Set("x-ms-meta-");
-          name.Append(item.v());
+          name.Append(item.GetName());
         }
-        ((TransferBase)this).AddRequestHeader(name.GetText(), item.D());
+        ((TransferBase)this).AddRequestHeader(name.GetText(), item.GetValue());
       }
     }
     private void BuildBlobUri(string container, string blob, TextBuffer2 uri) {
@@ -505,8 +505,8 @@ namespace CloudStorage {
           // 10 is the length of "x-ms-meta-", the prefix tested on the line above.
           name.RemoveStart(10);
           HeaderEntry item = new HeaderEntry();
-          item.K(name.GetText());
-          item.r(header.p());
+          item.SetName(name.GetText());
+          item.SetValue(header.p());
           metadata.Add(item);
         }
       }

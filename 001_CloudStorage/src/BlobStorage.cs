@@ -348,39 +348,39 @@ namespace CloudStorage {
 			} else if (setting.Is ("BlobAccessTier") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).r ();
+				return ((BlobItem) blobs [index]).GetAccessTier ();
 			} else if (setting.Is ("BlobAccessTierChanged") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).n ();
+				return ((BlobItem) blobs [index]).GetAccessTierChangeTime ();
 			} else if (setting.Is ("BlobAccessTierInferred") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).g () ? "True" : "False";
+				return ((BlobItem) blobs [index]).GetAccessTierInferred () ? "True" : "False";
 			} else if (setting.Is ("BlobArchiveStatus") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).U ();
+				return ((BlobItem) blobs [index]).GetArchiveStatus ();
 			} else if (setting.Is ("BlobCacheControl")) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.IsGet ()) return item.M ();
-				item.K (setting.GetValue ());
+				if (setting.IsGet ()) return item.GetCacheControl ();
+				item.SetCacheControl (setting.GetValue ());
 			} else if (setting.Is ("BlobContentLanguage")) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
 				BlobItem item = (BlobItem) blobs [index];
-				if (setting.IsGet ()) return item.Y ();
-				item.D (setting.GetValue ());
+				if (setting.IsGet ()) return item.GetContentLanguage ();
+				item.SetContentLanguage (setting.GetValue ());
 			} else if (setting.Is ("BlobRetentionDaysLeft") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).LE ().ToString () ?? "";
+				return ((BlobItem) blobs [index]).GetRetentionDays ().ToString () ?? "";
 			} else if (setting.Is ("BlobSoftDeleteTime") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < blobs.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((BlobItem) blobs [index]).LV ();
+				return ((BlobItem) blobs [index]).GetDeletedTime ();
 			} else if (setting.Is ("BlockListStringSeparator")) {
 				if (setting.IsGet ()) return blockListSeparator.GetText ();
 				blockListSeparator.Set (setting.GetValue ());
@@ -426,7 +426,7 @@ namespace CloudStorage {
 			} else if (setting.Is ("PageRangeCleared") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < pageRanges.Count)) throw new ServiceException (605, "Invalid index.");
-				return ((PageRange) pageRanges [index]).p () ? "True" : "False";
+				return ((PageRange) pageRanges [index]).GetCleared () ? "True" : "False";
 			} else if (setting.Is ("Prefix") && setting.IsGet ()) {
 				int index = setting.getIndex ();
 				if (index < 0 || ! (index < this.prefixList.GetCount ())) throw new ServiceException (605, "Invalid index.");
@@ -487,15 +487,15 @@ namespace CloudStorage {
 			RequireValue (id, "Id must be specified when calling this method.");
 			if (blockListType < 0 || blockListType > 2) throw new ServiceException (202, "BlockListType must be 0, 1, or 2.");
 			BlockEntry entry = new BlockEntry ();
-			entry.p (id);
-			entry.b (blockListType);
+			entry.SetId (id);
+			entry.SetListType (blockListType);
 			blocks.Add ((object) entry);
 		}
 
 		public void AddMetadata (string name, string value) {
 			MetadataEntry2 entry = new MetadataEntry2 ();
-			entry.v (name);
-			entry.e (value);
+			entry.SetName (name);
+			entry.SetValue (value);
 			metadata.Add ((object) entry);
 		}
 
@@ -768,11 +768,11 @@ namespace CloudStorage {
 			blobs.Add ((object) item);
 			metadata.Clear ();
 			this.ReadMetadataHeaders (metadata);
-			FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+			FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
 			MetadataEntry2 entry = null;
 			for (int i = 0; i < metadata.Count; i ++) {
 				entry = (MetadataEntry2) metadata [i];
-				FireMetadataList (container.GetText (), item.Ln (), item.LU (), entry.v (), entry.e ());
+				FireMetadataList (container.GetText (), item.GetName (), item.GetSnapshot (), entry.GetName (), entry.GetValue ());
 			}
 
 		}
@@ -803,11 +803,11 @@ namespace CloudStorage {
 			metadata.Clear ();
 			containers.Add ((object) item);
 			this.ReadMetadataHeaders (metadata);
-			FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
+			FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
 			MetadataEntry2 entry = null;
 			for (int i = 0; i < metadata.Count; i ++) {
 				entry = (MetadataEntry2) metadata [i];
-				FireMetadataList (item.S (), "", "", entry.v (), entry.e ());
+				FireMetadataList (item.GetName (), "", "", entry.GetName (), entry.GetValue ());
 			}
 
 		}
@@ -1077,7 +1077,7 @@ namespace CloudStorage {
 				this.otherHeaders.CopyFrom (savedHeaders);
 				// If the probe found an existing blob whose type is not 0 (block), the call stops
 				// here. Committing blocks to a page or append blob would fail anyway.
-				if (GetLength (item.Ln ()) > 0 && item.Lh () != 0) {
+				if (GetLength (item.GetName ()) > 0 && item.GetBlobType () != 0) {
 					throw new ServiceException (604, "The specified blob is not a block blob.");
 				}
 
@@ -1088,13 +1088,13 @@ namespace CloudStorage {
 				// The probe's ETag takes precedence over the IfMatch property. The commit then
 				// succeeds only if the blob has not changed since the probe, for example ETag
 				// "0x8D1" from the probe overrides IfMatch "0x8D0".
-				AddHeaderIfSet ("If-Match", GetLength (item.LP ()) > 0 ? item.LP () : ifMatch.GetText ());
+				AddHeaderIfSet ("If-Match", GetLength (item.GetETag ()) > 0 ? item.GetETag () : ifMatch.GetText ());
 				// Without SendMetadataOnPutBlockList, the metadata just read from the blob is sent
 				// back. Omitting it would make the commit drop the existing metadata.
 				this.AddMetadataHeaders (sendMetadataOnPutBlockList ? metadata : existingMetadata);
 				// The lease Id is sent only when the probe reports the blob as leased. An unleased
 				// blob is committed without one.
-				if (item.LL ()) {
+				if (item.GetLeased ()) {
 					AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 				}
 
@@ -1102,12 +1102,12 @@ namespace CloudStorage {
 				// x-ms-blob- header of their own. If the caller set any of them, the caller's
 				// values win and none are carried over.
 				if (! this.otherHeaders.Contains ("x-ms-blob-")) {
-					AddHeaderIfSet ("x-ms-blob-cache-control", item.M ());
-					AddHeaderIfSet ("x-ms-blob-content-disposition", item.S ());
-					AddHeaderIfSet ("x-ms-blob-content-encoding", item.K ());
-					AddHeaderIfSet ("x-ms-blob-content-language", item.Y ());
-					AddHeaderIfSet ("x-ms-blob-content-md5", item.W ());
-					AddHeaderIfSet ("x-ms-blob-content-type", item.T ());
+					AddHeaderIfSet ("x-ms-blob-cache-control", item.GetCacheControl ());
+					AddHeaderIfSet ("x-ms-blob-content-disposition", item.GetContentDisposition ());
+					AddHeaderIfSet ("x-ms-blob-content-encoding", item.GetContentEncoding ());
+					AddHeaderIfSet ("x-ms-blob-content-language", item.GetContentLanguage ());
+					AddHeaderIfSet ("x-ms-blob-content-md5", item.GetContentMD5 ());
+					AddHeaderIfSet ("x-ms-blob-content-type", item.GetContentType ());
 				}
 
 				this.StartXmlBody ();
@@ -1117,15 +1117,15 @@ namespace CloudStorage {
 					BlockEntry block = (BlockEntry) blocks [i];
 					// Each block becomes a Committed, Uncommitted or Latest element. The element
 					// name comes from the block's list type, not the type used when querying.
-					BlockListTypeToString (block.q (), false, elementName);
+					BlockListTypeToString (block.GetListType (), false, elementName);
 					// With encoding on, the stored raw Id is converted (via block.C) before being
 					// written. PutBlock and ParseBlocks use the same setting, so Ids match in both
 					// directions.
 					if (this.encodeBlockIds) {
-						block.C (scratchText);
+						block.CopyEncodedId (scratchText);
 						base.WriteElement (elementName.GetText (), scratchText.GetText ());
 					} else {
-						base.WriteElement (elementName.GetText (), block.p ());
+						base.WriteElement (elementName.GetText (), block.GetId ());
 					}
 				}
 
@@ -1249,12 +1249,12 @@ namespace CloudStorage {
 			AddParam ("comp", "properties");
 			AddHeaderIfSet ("x-ms-lease-id", leaseId.GetText ());
 			AddHeaderIfSet ("If-Match", ifMatch.GetText ());
-			AddHeaderIfSet ("x-ms-blob-cache-control", item.M ());
-			AddHeaderIfSet ("x-ms-blob-content-disposition", item.S ());
-			AddHeaderIfSet ("x-ms-blob-content-encoding", item.K ());
-			AddHeaderIfSet ("x-ms-blob-content-language", item.Y ());
-			AddHeaderIfSet ("x-ms-blob-content-md5", item.W ());
-			AddHeaderIfSet ("x-ms-blob-content-type", item.T ());
+			AddHeaderIfSet ("x-ms-blob-cache-control", item.GetCacheControl ());
+			AddHeaderIfSet ("x-ms-blob-content-disposition", item.GetContentDisposition ());
+			AddHeaderIfSet ("x-ms-blob-content-encoding", item.GetContentEncoding ());
+			AddHeaderIfSet ("x-ms-blob-content-language", item.GetContentLanguage ());
+			AddHeaderIfSet ("x-ms-blob-content-md5", item.GetContentMD5 ());
+			AddHeaderIfSet ("x-ms-blob-content-type", item.GetContentType ());
 
 			SendTextRequest (url.GetText (), 5, "");
 		}
@@ -1311,13 +1311,13 @@ namespace CloudStorage {
 			TextBuffer headerName = new TextBuffer ();
 			for (int i = 0; i < entries.Count; i ++) {
 				MetadataEntry2 entry = (MetadataEntry2) entries [i];
-				headerName.Set (entry.v ());
+				headerName.Set (entry.GetName ());
 				if (! headerName.StartsWith ("x-ms-meta-")) {
 					headerName.Set ("x-ms-meta-");
-					headerName.Append (entry.v ());
+					headerName.Append (entry.GetName ());
 				}
 
-				this.AddHeader (headerName.GetText (), entry.e ());
+				this.AddHeader (headerName.GetText (), entry.GetValue ());
 			}
 		}
 
@@ -1372,7 +1372,7 @@ namespace CloudStorage {
 		private BlobItem FindBlob (string name) {
 			for (int i = 0; i < blobs.Count; i ++) {
 				BlobItem item = (BlobItem) blobs [i];
-				if (GetLength (item.LU ()) == 0 && Compare (name, item.Ln ()) == 0) return item;
+				if (GetLength (item.GetSnapshot ()) == 0 && Compare (name, item.GetName ()) == 0) return item;
 			}
 
 			return null;
@@ -1515,30 +1515,30 @@ namespace CloudStorage {
 		}
 
 		private void ReadBlobHeaders (string blob, string snapshotTime, BlobItem item) {
-			item.q ();
-			item.Y (GetResponseHeader ("x-ms-access-tier"));
-			item.J (GetResponseHeader ("x-ms-access-tier-change-time"));
-			item.o (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
-			item.g (GetResponseHeader ("x-ms-archive-status"));
-			item.K (GetResponseHeader ("Cache-Control"));
-			item.T (container.GetText ());
-			item.W (GetResponseHeader ("Content-Disposition"));
-			item.r (GetResponseHeader ("Content-Encoding"));
-			item.D (GetResponseHeader ("Content-Language"));
-			item.q (ParseLong (GetResponseHeader ("Content-Length")));
-			item.S (GetResponseHeader ("Content-MD5"));
-			item.Z (GetResponseHeader ("Content-Type"));
-			item.JY (GetResponseHeader ("x-ms-creation-time"));
-			item.JJ (GetResponseHeader ("ETag"));
-			item.Jo (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
-			item.Jm (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
-			item.JV (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
-			item.Jg (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
-			item.JK (blob);
-			item.Jf (snapshotTime);
-			item.JW (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
-			if (item.Lh () == 1) {
-				item.JB (ParseLong (GetResponseHeader ("x-ms-blob-sequence-number")));
+			item.Clear ();
+			item.SetAccessTier (GetResponseHeader ("x-ms-access-tier"));
+			item.SetAccessTierChangeTime (GetResponseHeader ("x-ms-access-tier-change-time"));
+			item.SetAccessTierInferred (Compare ("true", GetResponseHeader ("x-ms-access-tier-inferred")) == 0);
+			item.SetArchiveStatus (GetResponseHeader ("x-ms-archive-status"));
+			item.SetCacheControl (GetResponseHeader ("Cache-Control"));
+			item.SetContainerName (container.GetText ());
+			item.SetContentDisposition (GetResponseHeader ("Content-Disposition"));
+			item.SetContentEncoding (GetResponseHeader ("Content-Encoding"));
+			item.SetContentLanguage (GetResponseHeader ("Content-Language"));
+			item.SetContentLength (ParseLong (GetResponseHeader ("Content-Length")));
+			item.SetContentMD5 (GetResponseHeader ("Content-MD5"));
+			item.SetContentType (GetResponseHeader ("Content-Type"));
+			item.SetCreationTime (GetResponseHeader ("x-ms-creation-time"));
+			item.SetETag (GetResponseHeader ("ETag"));
+			item.SetLeased (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.SetInfiniteLease (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.SetLeaseState (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.SetLastModified (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.SetName (blob);
+			item.SetSnapshot (snapshotTime);
+			item.SetBlobType (this.ParseBlobType (GetResponseHeader ("x-ms-blob-type")));
+			if (item.GetBlobType () == 1) {
+				item.SetSequenceNumber (ParseLong (GetResponseHeader ("x-ms-blob-sequence-number")));
 			}
 
 		}
@@ -1561,105 +1561,105 @@ namespace CloudStorage {
 				if (Compare ("Blob", GetElementName ()) == 0) {
 					path.Set (base.I ());
 					BlobItem item = new BlobItem ();
-					item.T (containerName.GetText ());
+					item.SetContainerName (containerName.GetText ());
 					if (TryMoveTo (path.GetText (), "/Properties/AccessTier")) {
-						item.Y (this.S ());
+						item.SetAccessTier (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/AccessTierChangeTime")) {
-						item.J (this.S ());
+						item.SetAccessTierChangeTime (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/AccessTierInferred")) {
-						item.o (ReadBool ());
+						item.SetAccessTierInferred (ReadBool ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/ArchiveStatus")) {
-						item.g (this.S ());
+						item.SetArchiveStatus (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Cache-Control")) {
-						item.K (this.S ());
+						item.SetCacheControl (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-Disposition")) {
-						item.W (this.S ());
+						item.SetContentDisposition (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-Encoding")) {
-						item.r (this.S ());
+						item.SetContentEncoding (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-Language")) {
-						item.D (this.S ());
+						item.SetContentLanguage (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-Length")) {
-						item.q (this.ReadLong ());
+						item.SetContentLength (this.ReadLong ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-MD5")) {
-						item.S (this.S ());
+						item.SetContentMD5 (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Content-Type")) {
-						item.Z (this.S ());
+						item.SetContentType (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Creation-Time")) {
-						item.JY (this.S ());
+						item.SetCreationTime (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
-						item.JJ (this.S ());
+						item.SetETag (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
-						item.Jo (Compare ("locked", this.S ()) == 0);
+						item.SetLeased (Compare ("locked", this.S ()) == 0);
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
-						item.Jm (Compare ("infinite", this.S ()) == 0);
+						item.SetInfiniteLease (Compare ("infinite", this.S ()) == 0);
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
-						item.JV (this.ParseLeaseState (this.S ()));
+						item.SetLeaseState (this.ParseLeaseState (this.S ()));
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/RemainingRetentionDays")) {
-						item.JX (base.C ());
+						item.SetRetentionDays (base.C ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
-						item.Jg (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+						item.SetLastModified (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 					}
 
 					if (TryMoveTo (path.GetText (), "/Name")) {
-						item.JK (this.S ());
+						item.SetName (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/x-ms-blob-sequence-number")) {
-						item.JB (this.ReadLong ());
+						item.SetSequenceNumber (this.ReadLong ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Snapshot")) {
-						item.Jf (this.S ());
+						item.SetSnapshot (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Deleted")) {
-						item.Jc (ReadBool ());
+						item.SetDeleted (ReadBool ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/DeletedTime")) {
-						item.JT (this.S ());
+						item.SetDeletedTime (this.S ());
 					}
 
 					if (TryMoveTo (path.GetText (), "/Properties/BlobType")) {
-						item.JW (this.ParseBlobType (this.S ()));
+						item.SetBlobType (this.ParseBlobType (this.S ()));
 					}
 
 					blobs.Add ((object) item);
-					FireBlobList (item.Ln (), item.a (), item.Lh (), item.LU (), item.C (), item.T (), item.F (), item.Lr (), item.LP (), item.Ld (), item.LL (), item.Lq ());
+					FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
 					if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
@@ -1668,7 +1668,7 @@ namespace CloudStorage {
 						for (int j = 1; ! (j > metadataCount); j ++) {
 							MoveToChild (path.GetText (), j);
 							if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
-								FireMetadataList (item.a (), item.Ln (), item.LU (), GetElementName (), this.S ());
+								FireMetadataList (item.GetContainerName (), item.GetName (), item.GetSnapshot (), GetElementName (), this.S ());
 							}
 
 						}
@@ -1706,16 +1706,16 @@ namespace CloudStorage {
 					if (this.encodeBlockIds) {
 						scratchText.Set (this.S ());
 						scratchText.Base64Decode ();
-						block.p (scratchText.GetText ());
+						block.SetId (scratchText.GetText ());
 					} else {
-						block.p (this.S ());
+						block.SetId (this.S ());
 					}
 
 					MoveToChildPath (path, i, "/Size");
-					block.U (base.C ());
-					block.b (blockListType);
+					block.SetSize (base.C ());
+					block.SetListType (blockListType);
 					blocks.Add ((object) block);
-					FireBlockList (block.p (), block.q (), block.C ());
+					FireBlockList (block.GetId (), block.GetListType (), block.GetSize ());
 				}
 
 			}
@@ -1723,18 +1723,18 @@ namespace CloudStorage {
 		}
 
 		private void ReadContainerHeaders (string name, ContainerItem item) {
-			item.J ();
-			item.x (GetResponseHeader ("ETag"));
-			item.I (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
-			item.M (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
-			item.H (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
+			item.Clear ();
+			item.SetETag (GetResponseHeader ("ETag"));
+			item.SetImmutability (Compare ("true", GetResponseHeader ("x-ms-has-immutability-policy")) == 0);
+			item.SetLegalHold (Compare ("true", GetResponseHeader ("x-ms-has-legal-hold")) == 0);
+			item.SetLeased (Compare ("locked", GetResponseHeader ("x-ms-lease-status")) == 0);
 			// The lease and boolean flags compare header text exactly: only "locked", "infinite"
 			// and "true" count. Any other value, or a missing header, gives false.
-			item.C (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
-			item.K (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
-			item.a (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
-			item.p (name);
-			item.T (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
+			item.SetInfiniteLease (Compare ("infinite", GetResponseHeader ("x-ms-lease-duration")) == 0);
+			item.SetLeaseState (this.ParseLeaseState (GetResponseHeader ("x-ms-lease-state")));
+			item.SetLastModified (FormatDate (GetResponseHeader ("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+			item.SetName (name);
+			item.SetPublicAccess (this.ParsePublicAccess (GetResponseHeader ("x-ms-blob-public-access")));
 		}
 
 		private void ParseContainerList () {
@@ -1746,50 +1746,50 @@ namespace CloudStorage {
 				path.Set (base.I ());
 				ContainerItem item = new ContainerItem ();
 				if (TryMoveTo (path.GetText (), "/Properties/Etag")) {
-					item.x (this.S ());
+					item.SetETag (this.S ());
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/HasImmutabilityPolicy")) {
-					item.I (ReadBool ());
+					item.SetImmutability (ReadBool ());
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/HasLegalHold")) {
-					item.M (ReadBool ());
+					item.SetLegalHold (ReadBool ());
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/LeaseStatus")) {
-					item.H (Compare ("locked", this.S ()) == 0);
+					item.SetLeased (Compare ("locked", this.S ()) == 0);
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/LeaseDuration")) {
-					item.C (Compare ("infinite", this.S ()) == 0);
+					item.SetInfiniteLease (Compare ("infinite", this.S ()) == 0);
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/LeaseState")) {
-					item.K (this.ParseLeaseState (this.S ()));
+					item.SetLeaseState (this.ParseLeaseState (this.S ()));
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/Last-Modified")) {
-					item.a (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
+					item.SetLastModified (FormatDate (this.S (), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
 				}
 
 				if (TryMoveTo (path.GetText (), "/Name")) {
-					item.p (this.S ());
+					item.SetName (this.S ());
 				}
 
 				if (TryMoveTo (path.GetText (), "/Properties/PublicAccess")) {
-					item.T (this.ParsePublicAccess (this.S ()));
+					item.SetPublicAccess (this.ParsePublicAccess (this.S ()));
 				}
 
 				containers.Add ((object) item);
-				FireContainerList (item.S (), item.I (), item.p (), item.e (), item.U ());
+				FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
 				if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 					path.Set (base.I ());
 					int metadataCount = base.CountChildren ();
 					for (int j = 1; ! (j > metadataCount); j ++) {
 						MoveToChild (path.GetText (), j);
 						if (Compare ("x-ms-invalid-name", GetElementName ()) != 0) {
-							FireMetadataList (item.S (), "", "", GetElementName (), this.S ());
+							FireMetadataList (item.GetName (), "", "", GetElementName (), this.S ());
 						}
 
 					}
@@ -1821,8 +1821,8 @@ namespace CloudStorage {
 					headerName.RemoveStart (10);
 
 					MetadataEntry2 entry = new MetadataEntry2 ();
-					entry.v (headerName.GetText ());
-					entry.e (header.GetValue ());
+					entry.SetName (headerName.GetText ());
+					entry.SetValue (header.GetValue ());
 					entries.Add ((object) entry);
 				}
 
@@ -1836,11 +1836,11 @@ namespace CloudStorage {
 			for (int count = base.CountChildren (), i = 1; ! (i > count); i ++) {
 				PageRange range = new PageRange ();
 				MoveToChild ("/PageList", i);
-				range.x (Compare ("ClearRange", GetElementName ()) == 0);
+				range.SetCleared (Compare ("ClearRange", GetElementName ()) == 0);
 				MoveToChildPath ("/PageList", i, "/Start");
-				range.I (this.ReadLong ());
+				range.SetStart (this.ReadLong ());
 				MoveToChildPath ("/PageList", i, "/End");
-				range.M (this.ReadLong ());
+				range.SetEnd (this.ReadLong ());
 				pageRanges.Add ((object) range);
 			}
 

@@ -267,14 +267,14 @@ namespace CloudStorage {
 	HeaderEntry item;
 
 	item = new HeaderEntry();
-	item.K(file);
-	item.r(name);
+	item.SetName(file);
+	item.SetValue(name);
 	metadata.Add(item);
 }
  public void AddMetadataEntry(string file, string name)  {
 	HeaderEntry item = new HeaderEntry();
-	item.K(file);
-	item.r(name);
+	item.SetName(file);
+	item.SetValue(name);
 	metadata.Add(item);
 }
  public async System.Threading.Tasks.Task SetQueryParamAsync(string dir, string name)  {
@@ -650,12 +650,12 @@ namespace CloudStorage {
 	TextBuffer2 name = new TextBuffer2();
 	for (int i = 0; i < metadata.Count; i++) {
 		item = (HeaderEntry)metadata[i];
-		name.Set(item.v());
+		name.Set(item.GetName());
 		if (!name.StartsWith("x-ms-meta-")) {
 			name.Set("x-ms-meta-");
-			name.Append(item.v());
+			name.Append(item.GetName());
 		}
-		AddRequestHeader(name.GetText(), item.D());
+		AddRequestHeader(name.GetText(), item.GetValue());
 	}
 }
  private void BuildUrl(string share, string path, TextBuffer2 url)  {

@@ -92,11 +92,11 @@ namespace nsoftware.async.CloudStorage {
 		internal readonly HeaderEntry item;
 		internal AzureMetadata(HeaderEntry item) { this.item = item; }
 		public AzureMetadata(string name, string value) : this(new HeaderEntry()) {
-			item.K(name);
-			item.r(value);
+			item.SetName(name);
+			item.SetValue(value);
 		}
-		public string Name { get { return item.v(); } set { item.K(value); } }
-		public string Value { get { return item.D(); } set { item.r(value); } }
+		public string Name { get { return item.GetName(); } set { item.SetName(value); } }
+		public string Value { get { return item.GetValue(); } set { item.SetValue(value); } }
 	}
 
 	public class AzureMetadataList : Collection<AzureMetadata> {
