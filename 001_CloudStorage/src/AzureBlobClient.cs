@@ -20,26 +20,26 @@ namespace CloudStorage {
     public void oW(FirewallData value) { bgs = value; }
 
     /// <summary>AccessKey.</summary>
-    public new string v() { return GetAccountName(); }
-    public new void J(string value) { SetAccountName(value); }
+    public new string v() { return GetAccessKey(); }
+    public new void J(string value) { SetAccessKey(value); }
     /// <summary>Account.</summary>
     public new string S() { return GetAccountHost(); }
     public new void p(string value) { SetAccountHost(value); }
     /// <summary>Authorization.</summary>
-    public new string q() { return GetCopySource(); }
-    public new void q(string value) { SetCopySource(value); }
+    public new string q() { return GetAuthorizationProperty(); }
+    public new void q(string value) { SetAuthorizationProperty(value); }
     /// <summary>BlobData.</summary>
     public new byte[] C() { return GetContentBytes(); }
     public void e(byte[] value) { SetContentBytes(value); }
     /// <summary>BlobDelimiter.</summary>
-    public string T() { return GetDestinationPath(); }
-    public void W(string value) { SetDestinationPath(value); }
+    public string T() { return GetBlobDelimiter(); }
+    public void W(string value) { SetBlobDelimiter(value); }
     /// <summary>BlobMarker.</summary>
-    public new string b() { return GetSourceName(); }
-    public new void U(string value) { SetSourceName(value); }
+    public new string b() { return GetBlobMarker(); }
+    public new void U(string value) { SetBlobMarker(value); }
     /// <summary>Container.</summary>
-    public new string Z() { return GetBlobPath(); }
-    public new void I(string value) { SetBlobPath(value); }
+    public new string Z() { return GetSelectedContainer(); }
+    public new void I(string value) { SetSelectedContainer(value); }
     /// <summary>ContainerMarker.</summary>
     public string mm() { return GetContainerMarker(); }
     public void S(string value) { SetContainerMarker(value); }
@@ -49,10 +49,10 @@ namespace CloudStorage {
 
     /// <summary>AccessPolicies, Blobs, Blocks, Containers, Metadata.</summary>
     public new ObjectList2 H() { return GetSignedIdentifiers(); }
-    public new ObjectList2 p() { return GetMetadata(); }
+    public new ObjectList2 p() { return GetBlobs(); }
     public new ObjectList2 I() { return GetBlockList(); }
-    public ObjectList2 mg() { return GetTags(); }
-    public ObjectList2 mj() { return GetRequestHeaders(); }
+    public ObjectList2 mg() { return GetContainers(); }
+    public ObjectList2 mj() { return GetMetadataList(); }
     /// <summary>OAuth.</summary>
     public OAuthConfig mN() { return GetRequestRunner(); }
   }

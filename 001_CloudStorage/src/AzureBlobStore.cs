@@ -17,7 +17,7 @@ namespace CloudStorage
         /// <summary>The listing prefix (the client's cmm), which the sink cuts from each listed name.</summary>
         public string GetPrefix()
         {
-            return GetDestinationName();
+            return GetListPrefix();
         }
     }
 }

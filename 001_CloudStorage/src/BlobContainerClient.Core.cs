@@ -90,9 +90,9 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   {
     if (request.Matches("APIVersion")) {
       if (request.IsQuery()) {
-        return GetContainerName();
+        return GetApiVersion();
       }
-      SetContainerName(request.GetValue());
+      SetApiVersion(request.GetValue());
       return "";
     }
     // Read-only properties match only on reads. A write to one of them is not rejected here; it
@@ -349,7 +349,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     CheckNotEmpty(copyId, "CopyId must be specified when calling this method.");
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.GetText(), destBlob, uri);
+    BuildBlobUri(containerName.GetText(), destBlob, uri);
 
     AddHeader("comp", "copy");
     AddHeader("copyid", copyId);
@@ -379,7 +379,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     HeaderEntry entry = new HeaderEntry();
     entry.SetName(name);
     entry.SetValue(value);
-    requestHeaders.Add(entry);
+    metadataList.Add(entry);
   }
 
   public async Task SetParamsAsync(string name, string value)
@@ -394,7 +394,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     ThrowIfEmpty(blobName, "AppendBlob must be specified when calling this method.", true);
 
     TextBuffer2 uri = new TextBuffer2();
-    BuildBlobUri(blobPath.GetText(), blobName, uri);
+    BuildBlobUri(containerName.GetText(), blobName, uri);
 
     AddHeader("comp", "appendblock");
     AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
@@ -412,7 +412,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void EnsureContainerSet()
   {
     // An empty container path raises 604. Every blob operation here depends on it.
-    if (blobPath.Length() == 0)
+    if (containerName.Length() == 0)
       throw new ApiException(604, "The Container property must be set before calling this method.");
   }
 
@@ -509,7 +509,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
     HeaderParser2 parser = new HeaderParser2();
     Header header = null;
-    parser.C(delimiter.GetText(), "\r\n");
+    parser.C(otherHeaders.GetText(), "\r\n");
     parser.M(true);
     while (parser.o()) {
       line.Set(parser.e());
@@ -534,7 +534,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // The signing value is chosen in this order: a set copySource, then a value from the
     // credentials object, then a shared-key signature built from the method, the headers and the
     // account key.
-    if (copySource.Length() == 0) {
+    if (authorizationValue.Length() == 0) {
       if (base.GetLength(credentials.M()) > 0) {
         base.GB(credentials.M());
       } else {
@@ -546,7 +546,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
         base.GB(cnf.GetText());
       }
     } else {
-      base.GB(copySource.GetText());
+      base.GB(authorizationValue.GetText());
     }
   }
 

@@ -16,26 +16,26 @@ namespace CloudStorage {
     private readonly TextBuffer2 F = new TextBuffer2();
 
     // Fields under their second names.
-    private TextBuffer2 clw { get { return blobPath; } }
-    private TextBuffer2 container { get { return blobPath; } }
+    private TextBuffer2 clw { get { return containerName; } }
+    private TextBuffer2 container { get { return containerName; } }
     private TextBuffer2 cmi { get { return leaseId; } }
     private TextBuffer2 cmv { get { return snapshotId; } }
     private TextBuffer2 snapshot { get { return snapshotId; } }
     private TextBuffer2 cmo { get { return continuationToken; } }
-    private TextBuffer2 clx { get { return resourceName; } }
-    private TextBuffer2 clu { get { return sourceName; } }
-    private TextBuffer2 cmm { get { return destinationPath; } }
-    private TextBuffer2 clt { get { return sourceUrl; } }
-    private TextBuffer2 cmy { get { return delimiter; } }
-    private TextBuffer2 cmx { get { return copySource; } }
+    private TextBuffer2 clx { get { return containerMarker; } }
+    private TextBuffer2 clu { get { return blobMarker; } }
+    private TextBuffer2 cmm { get { return prefix; } }
+    private TextBuffer2 clt { get { return blobDelimiter; } }
+    private TextBuffer2 cmy { get { return otherHeaders; } }
+    private TextBuffer2 cmx { get { return authorizationValue; } }
     private TextBuffer2 clo { get { return etagCondition; } }
     private TextBuffer2 cml { get { return dateFormat; } }
     private new TextBuffer2 a { get { return ifMatch; } }
     private new RequestXmlWriter X { get { return xmlWriter; } }
     private ObjectList2 m { get { return blobs; } }
-    private ObjectList2 O { get { return tags; } }
-    private new ObjectList2 k { get { return requestHeaders; } }
-    private ObjectList2 metadata { get { return requestHeaders; } }
+    private ObjectList2 O { get { return containers; } }
+    private new ObjectList2 k { get { return metadataList; } }
+    private ObjectList2 metadata { get { return metadataList; } }
     private ObjectList2 clm { get { return blockList; } }
     private StringList2 cmn { get { return valueList; } }
     private StringList2 prefixes { get { return valueList; } }
@@ -189,7 +189,7 @@ namespace CloudStorage {
           continue;
         }
         RequestContext blob = new RequestContext();
-        blob.SetEndpoint(blobPath.GetText());
+        blob.SetEndpoint(containerName.GetText());
         if (await n(item, "/Name")) blob.SetTag(GetNodeText());
         if (await n(item, "/Snapshot")) blob.SetPrefix(GetNodeText());
         bool deleted = await n(item, "/Deleted") && v();
@@ -221,7 +221,7 @@ namespace CloudStorage {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
             H(item + "/Metadata", entry);
-            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(blobPath.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
+            if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(containerName.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
           }
         }
       }
@@ -263,8 +263,8 @@ namespace CloudStorage {
     }
 
     // The calls and settings of the public Azureblob component that its other files do not hold.
-    internal string GetContainerMarker() { return resourceName.GetText(); }
-    internal void SetContainerMarker(string value) { resourceName.Set(value); }
+    internal string GetContainerMarker() { return containerMarker.GetText(); }
+    internal void SetContainerMarker(string value) { containerMarker.Set(value); }
     internal string GetLeaseId() { return leaseId.GetText(); }
     internal void SetLeaseId(string value) { leaseId.Set(value); }
     /// <summary>One page of the account's containers (ContainerMarker continues a listing).</summary>
@@ -276,7 +276,7 @@ namespace CloudStorage {
       TextBuffer2 uri = new TextBuffer2();
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
-      WriteMetadataHeaders(requestHeaders);
+      WriteMetadataHeaders(metadataList);
       await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
     }
 
@@ -295,12 +295,12 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      BuildBlobUri(containerName.GetText(), blobName, uri);
       ((TransferBase)this).AddRequestHeader("x-ms-blob-type", "BlockBlob");
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      WriteMetadataHeaders(requestHeaders);
+      WriteMetadataHeaders(metadataList);
       await D(uri.GetText(), true);
     }
 
@@ -310,7 +310,7 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      BuildBlobUri(containerName.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
       contentBytes.Reset();
@@ -332,7 +332,7 @@ namespace CloudStorage {
       EnsureContainerSet();
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
-      BuildBlobUri(blobPath.GetText(), blobName, uri);
+      BuildBlobUri(containerName.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
       await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");

@@ -22,10 +22,10 @@ namespace CloudStorage {
     private bool useHttps;
     private SharedKeySigner requestSigner;
     private OAuthAuthorizer credentials;
-    private ObjectList2 requestHeaders = new ObjectList2();
+    private ObjectList2 metadataList = new ObjectList2();
     private ObjectList2 blobs = new ObjectList2();
     private ObjectList2 blockList = new ObjectList2();
-    private ObjectList2 tags = new ObjectList2();
+    private ObjectList2 containers = new ObjectList2();
     private ObjectList2 signedIdentifiers = new ObjectList2();
     private ObjectList2 pageRanges = new ObjectList2();
     private ObjectList2 rangeHeaders = new ObjectList2();
@@ -36,24 +36,24 @@ namespace CloudStorage {
     private TextBuffer2 contentType = new TextBuffer2();
     private TextBuffer2 contentEncoding = new TextBuffer2();
     private TextBuffer2 blockListSeparator = new TextBuffer2();
-    private TextBuffer2 blobPath = new TextBuffer2();
-    private TextBuffer2 sourceName = new TextBuffer2();
+    private TextBuffer2 containerName = new TextBuffer2();
+    private TextBuffer2 blobMarker = new TextBuffer2();
     private TextBuffer2 copyId = new TextBuffer2();
     private TextBuffer2 copyProgress = new TextBuffer2();
-    private TextBuffer2 resourceName = new TextBuffer2();
+    private TextBuffer2 containerMarker = new TextBuffer2();
     private TextBuffer2 copyStatus = new TextBuffer2();
     private TextBuffer2 copyStatusDescription = new TextBuffer2();
     private TextBuffer2 endpointSuffix = new TextBuffer2();
     private TextBuffer2 ifMatch = new TextBuffer2();
     private TextBuffer2 snapshotId = new TextBuffer2();
     private TextBuffer2 dateFormat = new TextBuffer2();
-    private TextBuffer2 sourceUrl = new TextBuffer2();
+    private TextBuffer2 blobDelimiter = new TextBuffer2();
     private StringList2 valueList = new StringList2();
     private TextBuffer2 continuationToken = new TextBuffer2();
     private TextBuffer2 etagCondition = new TextBuffer2();
-    private TextBuffer2 destinationPath = new TextBuffer2();
-    private TextBuffer2 copySource = new TextBuffer2();
-    private TextBuffer2 delimiter = new TextBuffer2();
+    private TextBuffer2 prefix = new TextBuffer2();
+    private TextBuffer2 authorizationValue = new TextBuffer2();
+    private TextBuffer2 otherHeaders = new TextBuffer2();
     private IStorageComponent fallbackClient = null;
     private TextBuffer2 leaseId = new TextBuffer2();
     /// <summary>
@@ -91,7 +91,7 @@ namespace CloudStorage {
       useSharedAccess = false;
       this.useHttps = true;
       accountKey.Clear();
-      requestHeaders.Clear();
+      metadataList.Clear();
       accountHost.Clear();
       apiVersion.Set("2019-12-12");
       this.blobs.Clear();
@@ -101,12 +101,12 @@ namespace CloudStorage {
       blockList.Clear();
       // The comma is the separator ApplyBlockList splits on unless it is changed.
       blockListSeparator.Set(",");
-      blobPath.Clear();
-      this.tags.Clear();
-      sourceName.Clear();
+      containerName.Clear();
+      this.containers.Clear();
+      blobMarker.Clear();
       copyId.Clear();
       copyProgress.Clear();
-      resourceName.Clear();
+      containerMarker.Clear();
       copyStatus.Clear();
       copyStatusDescription.Clear();
       dateFormat.Clear();
@@ -115,24 +115,24 @@ namespace CloudStorage {
       snapshotId.Clear();
       signedIdentifiers.Clear();
       leaseId.Clear();
-      sourceUrl.Clear();
+      blobDelimiter.Clear();
       continuationToken.Clear();
       pageRanges.Clear();
       rangeHeaders.Clear();
       etagCondition.Clear();
-      destinationPath.Clear();
-      copySource.Clear();
-      delimiter.Clear();
+      prefix.Clear();
+      authorizationValue.Clear();
+      otherHeaders.Clear();
       credentials.g("", "", "");
     }
-    public string GetAccountName() {
+    public string GetAccessKey() {
       return accountKey.GetText();
     }
-    public void SetAccountName(string value) {
+    public void SetAccessKey(string value) {
       accountKey.Set(value);
     }
-    public ObjectList2 GetRequestHeaders() {
-      return requestHeaders;
+    public ObjectList2 GetMetadataList() {
+      return metadataList;
     }
     public string GetAccountHost() {
       return accountHost.GetText();
@@ -140,19 +140,19 @@ namespace CloudStorage {
     public void SetAccountHost(string value) {
       accountHost.Set(value);
     }
-    public string GetContainerName() {
+    public string GetApiVersion() {
       return apiVersion.GetText();
     }
-    public void SetContainerName(string value) {
+    public void SetApiVersion(string value) {
       apiVersion.Set(value);
     }
-    public string GetCopySource() {
-      return copySource.GetText();
+    public string GetAuthorizationProperty() {
+      return authorizationValue.GetText();
     }
-    public void SetCopySource(string value) {
-      copySource.Set(value);
+    public void SetAuthorizationProperty(string value) {
+      authorizationValue.Set(value);
     }
-    public ObjectList2 GetMetadata() {
+    public ObjectList2 GetBlobs() {
       return this.blobs;
     }
     public byte[] GetContentBytes() {
@@ -176,22 +176,22 @@ namespace CloudStorage {
     public ObjectList2 GetBlockList() {
       return blockList;
     }
-    public string GetBlobPath() {
-      return blobPath.GetText();
+    public string GetSelectedContainer() {
+      return containerName.GetText();
     }
-    public void SetBlobPath(string value) {
-      blobPath.Set(value);
-      blobPath.Replace("/", "");
-      blobPath.Trim();
+    public void SetSelectedContainer(string value) {
+      containerName.Set(value);
+      containerName.Replace("/", "");
+      containerName.Trim();
     }
-    public ObjectList2 GetTags() {
-      return this.tags;
+    public ObjectList2 GetContainers() {
+      return this.containers;
     }
-    public string GetSourceName() {
-      return sourceName.GetText();
+    public string GetBlobMarker() {
+      return blobMarker.GetText();
     }
-    public void SetSourceName(string value) {
-      sourceName.Set(value);
+    public void SetBlobMarker(string value) {
+      blobMarker.Set(value);
     }
     public string GetEndpointSuffix() {
       return endpointSuffix.GetText();
@@ -222,20 +222,20 @@ namespace CloudStorage {
     public ObjectList2 GetSignedIdentifiers() {
       return signedIdentifiers;
     }
-    public string GetDelimiter() {
-      return delimiter.GetText();
+    public string GetOtherHeaderText() {
+      return otherHeaders.GetText();
     }
-    public void SetDelimiter(string value) {
-      delimiter.Set(value);
+    public void SetOtherHeaderText(string value) {
+      otherHeaders.Set(value);
     }
     public ObjectList2 GetResponseHeaders() {
       return pageRanges;
     }
-    public string GetDestinationPath() {
-      return sourceUrl.GetText();
+    public string GetBlobDelimiter() {
+      return blobDelimiter.GetText();
     }
-    public void SetDestinationPath(string value) {
-      sourceUrl.Set(value);
+    public void SetBlobDelimiter(string value) {
+      blobDelimiter.Set(value);
     }
     public ObjectList2 GetRangeHeaders() {
       return rangeHeaders;
@@ -258,11 +258,11 @@ namespace CloudStorage {
       if (value < -1L || value > 5368709120L) throw new ApiException(202, "Invalid SimpleUploadLimit value.");
       simpleUploadLimit = value;
     }
-    public string GetDestinationName() {
-      return destinationPath.GetText();
+    public string GetListPrefix() {
+      return prefix.GetText();
     }
-    public void SetDestinationName(string value) {
-      destinationPath.Set(value);
+    public void SetListPrefix(string value) {
+      prefix.Set(value);
     }
     public bool GetUseSharedAccess() {
       return useSharedAccess;
@@ -451,7 +451,7 @@ namespace CloudStorage {
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
-      properties.SetEndpoint(blobPath.GetText());
+      properties.SetEndpoint(containerName.GetText());
       properties.SetVersion(GetHeaderValue("Content-Disposition"));
       properties.SetSource(GetHeaderValue("Content-Encoding"));
       properties.SetLocale(GetHeaderValue("Content-Language"));

@@ -8,7 +8,7 @@ namespace CloudStorage {
 	}
 
 	internal partial class BlobContainerClient {
-		public void SetContainer(string value) { SetBlobPath(value); }
+		public void SetContainer(string value) { SetSelectedContainer(value); }
 		public Task DownloadFileAsync(string blobName) { return GetBlobAsync(blobName); }
 	}
 
