@@ -18,19 +18,19 @@ namespace CloudStorage {
 			ResponseText = this.awn.Y(this.tb());
 			// The held error is thrown at once only when there is no reply text to parse.
 			if (PendingError != null && string.IsNullOrEmpty(ResponseText)) throw PendingError;
-			this.hdr.Clear();
+			this.responseFields.Clear();
 			ResponseText = ResponseText.Trim();
 			// The reply is accepted only if it is a JSON object. Any other text raises 811 and
 			// includes the raw reply.
 			if (ResponseText.StartsWith("{",StringComparison.Ordinal)) {
-				this.hdx.D();
-				this.hdx.b(true);
-				this.hdx.x(true);
-				await this.hdx.cM(ResponseText);
-				this.hdx.cY("/");
-				JsonNode Node = this.hdx.v.S();
+				this.jsonReader.D();
+				this.jsonReader.b(true);
+				this.jsonReader.x(true);
+				await this.jsonReader.cM(ResponseText);
+				this.jsonReader.cY("/");
+				JsonNode Node = this.jsonReader.v.S();
 				while (Node != null) {
-					this.hdr.Add(new HttpHeader(Node.M(),Node.Z(),false));
+					this.responseFields.Add(new HttpHeader(Node.M(),Node.Z(),false));
 					Node = Node.n();
 				}
 			}
@@ -38,15 +38,15 @@ namespace CloudStorage {
 				throw new ApiException(811, "Unexpected response: " + ResponseText);
 			}
 			HttpHeader Field;
-			for (int Index = 0; Index < this.hdr.Count; Index++) {
-				Field = (HttpHeader)this.hdr[Index];
+			for (int Index = 0; Index < this.responseFields.Count; Index++) {
+				Field = (HttpHeader)this.responseFields[Index];
 				if (Field.GetFlag()) {
 					continue;
 				}
 				string FieldName = Field.x().ToLower(System.Globalization.CultureInfo.InvariantCulture);
 				if (FieldName.Equals("access_token")) {
 					this.a(Field.I());
-					string[] TokenParts = StringUtil2.Split(this.hdm,".");
+					string[] TokenParts = StringUtil2.Split(this.currentAccessToken,".");
 					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
 						// The payload segment is base64url without padding, so it is padded back
 						// to a multiple of 4. A 22-char segment gets "==" and a 23-char one gets
@@ -103,11 +103,11 @@ namespace CloudStorage {
 			// The local listener is started only when no redirect URI is set or authorization is
 			// forced. An existing redirect URI is never overwritten.
 			if (string.IsNullOrEmpty(this.redirectUri) | ForceAuthorize) {
-				if (!this.hdt.M())
+				if (!this.webServer.M())
 				{
 					await this.fi();
 				}
-				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
 			}
 			// After the first request, the authorization URL is regenerated on each call.
 			if (this.AuthorizationRequest) {
@@ -117,7 +117,7 @@ namespace CloudStorage {
 			// These are one-element arrays so the LaunchBrowser handler can replace the URL and
 			// the browser argument. An empty argument means no browser is launched.
 			string[] BrowserLaunchArgs = new string[] { OAuthClient.pg() };
-			if (this.m == 3) BrowserLaunchArgs[0] = "";
+			if (this.clientProfile == 3) BrowserLaunchArgs[0] = "";
 			string[] AuthUrls = new string[] { this.AuthorizationUrl };
 			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
 			this.AuthorizationUrl = AuthUrls[0];
@@ -125,23 +125,23 @@ namespace CloudStorage {
 				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 				OAuthClient.v(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
 			}
-			if (this.hdt.M()) {
-				this.hdt.J(true);
+			if (this.webServer.M()) {
+				this.webServer.J(true);
 				// The deadline is now plus BrowserResponseTimeout scaled by asy. A timeout of 0 or
 				// less means the wait has no limit.
-				if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
+				if (this.BrowserResponseTimeout > 0) this.browserDeadline = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.timeoutUnitMs;
 				// The wait ends when the listener stops or hef is set.
-				while (this.hdt.x() && !this.hef) {
+				while (this.webServer.x() && !this.waitOver) {
 					await this.k();
-					await this.hdt.k();
-					if (this.hef)
+					await this.webServer.k();
+					if (this.waitOver)
 					{
-						this.hdt.J(false);
+						this.webServer.J(false);
 					}
 					// On timeout the listener is stopped and closed before 201 is thrown, so it is
 					// not left open.
-					if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
-						this.hdt.J(false);
+					if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.browserDeadline) {
+						this.webServer.J(false);
 						await this.fo();
 						throw new ApiException(201, "Timeout.");
 					}
@@ -159,8 +159,8 @@ namespace CloudStorage {
 		private async System.Threading.Tasks.Task EnsureTokenAsync() {
 			// Authorization runs only when there is neither an access token nor an authorization
 			// code.
-			if (string.IsNullOrEmpty(this.hdm)) {
-				if (string.IsNullOrEmpty(this.hdn)) {
+			if (string.IsNullOrEmpty(this.currentAccessToken)) {
+				if (string.IsNullOrEmpty(this.authorizationCode)) {
 					await this.AuthorizeAsync(false, false);
 				}
 				await this.fm(false);
@@ -168,8 +168,8 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task ValidateAuthCodeAsync() {
-			if (string.IsNullOrEmpty(this.hdm)) {
-				if (string.IsNullOrEmpty(this.hdn))
+			if (string.IsNullOrEmpty(this.currentAccessToken)) {
+				if (string.IsNullOrEmpty(this.authorizationCode))
 				{
 					// The authorization URL is still produced before failing, so the caller can
 					// read it and supply the code.
@@ -185,48 +185,48 @@ namespace CloudStorage {
 
 		private async System.Threading.Tasks.Task JwtAssertionAsync() {
 			// An existing access token makes building the assertion unnecessary.
-			if (!string.IsNullOrEmpty(this.hdm)) {
+			if (!string.IsNullOrEmpty(this.currentAccessToken)) {
 				return;
 			}
 			// For provider 1, empty issuer and subject default to P.
 			if (this.JwtServiceProvider == 1) {
 				if (StringUtil2.IsNullOrEmpty(this.JwtIssuer)) {
-					this.JwtIssuer = this.P;
+					this.JwtIssuer = this.clientId;
 				}
 				if (StringUtil2.IsNullOrEmpty(this.JwtSubject)) {
-					this.JwtSubject = this.P;
+					this.JwtSubject = this.clientId;
 				}
 			}
-			this.y = "";
+			this.jwtAssertion = "";
 			TextBuilder CurrentSegment = new TextBuilder();
 			OAuthClient.fX(CurrentSegment);
 			OAuthClient.M("typ", "JWT", CurrentSegment);
-			OAuthClient.M("alg", this.heq, CurrentSegment);
+			OAuthClient.M("alg", this.jwtSignatureAlgorithm, CurrentSegment);
 			if (this.JwtServiceProvider == 1) {
 				CertificateHandle Certificate = new CertificateHandle(this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject);
 				OAuthClient.M("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.Thumbprint())), CurrentSegment);
 				Certificate = null;
 			}
 			OAuthClient.fY(CurrentSegment);
-			this.y = StringUtil2.W(14, CurrentSegment.GetText());
+			this.jwtAssertion = StringUtil2.W(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
 			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
 			CurrentSegment = new TextBuilder();
 			OAuthClient.fX(CurrentSegment);
 			OAuthClient.M("iss", this.JwtIssuer, CurrentSegment);
-			OAuthClient.M("scope", this.f, CurrentSegment);
+			OAuthClient.M("scope", this.authorizationScope, CurrentSegment);
 			OAuthClient.M("aud", this.JwtAudience, CurrentSegment);
 			OAuthClient.M("iat", IssuedAtSeconds, CurrentSegment);
 			// exp is iat plus JwtValidityTime. For example, 1000 + 3600 gives 4600.
 			OAuthClient.M("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
 			OAuthClient.M("sub", this.JwtSubject, CurrentSegment);
 			OAuthClient.fY(CurrentSegment);
-			this.y += "." + StringUtil2.W(14, CurrentSegment.GetText());
+			this.jwtAssertion += "." + StringUtil2.W(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
-			if (!string.IsNullOrEmpty(this.heq) && StringUtil2.EqualsIgnoreCase(this.heq, "RS256")) {
-				this.y += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.y, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
+			if (!string.IsNullOrEmpty(this.jwtSignatureAlgorithm) && StringUtil2.EqualsIgnoreCase(this.jwtSignatureAlgorithm, "RS256")) {
+				this.jwtAssertion += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.jwtAssertion, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {
 				throw new ApiException(814, "Invalid JWT signature algorithm.");
@@ -236,21 +236,21 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task BrowserLoginAsync() {
-			if (string.IsNullOrEmpty(this.hdm)) {
+			if (string.IsNullOrEmpty(this.currentAccessToken)) {
 				if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
 				if (string.IsNullOrEmpty(this.redirectUri)) {
-					if (!this.hdt.M())
+					if (!this.webServer.M())
 					{
 						await this.fi();
 					}
-					this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.hdt.Af();
+					this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
 				}
 				if (this.AuthorizationRequest) {
 					this.AuthorizationUrl = await this.fV();
 				}
 				this.AuthorizationRequest = true;
 				string[] BrowserArgs = new string[] { OAuthClient.pg() };
-				if (this.m == 3) BrowserArgs[0] = "";
+				if (this.clientProfile == 3) BrowserArgs[0] = "";
 				string[] AuthUrls = new string[] { this.AuthorizationUrl };
 				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
 				this.AuthorizationUrl = AuthUrls[0];
@@ -258,18 +258,18 @@ namespace CloudStorage {
 					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 					OAuthClient.v(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
 				}
-				if (this.hdt.M()) {
-					this.hdt.J(true);
-					if (this.BrowserResponseTimeout > 0) this.hee = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.asy;
-					while (this.hdt.x() && !this.hef) {
+				if (this.webServer.M()) {
+					this.webServer.J(true);
+					if (this.BrowserResponseTimeout > 0) this.browserDeadline = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.timeoutUnitMs;
+					while (this.webServer.x() && !this.waitOver) {
 						await this.k();
-						await this.hdt.k();
-						if (this.hef)
+						await this.webServer.k();
+						if (this.waitOver)
 						{
-							this.hdt.J(false);
+							this.webServer.J(false);
 						}
-						if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.hee) {
-							this.hdt.J(false);
+						if (this.BrowserResponseTimeout > 0 && MonotonicClock.NowMilliseconds() > this.browserDeadline) {
+							this.webServer.J(false);
 							await this.fo();
 							throw new ApiException(201, "Timeout.");
 						}
@@ -290,18 +290,18 @@ namespace CloudStorage {
 			// username.
 			if (this.Username.Length > 0) {
 				FormBody.Append("&client_id=");
-				FormBody.AppendUrlEncoded(this.P);
+				FormBody.AppendUrlEncoded(this.clientId);
 				FormBody.Append("&username=");
 				FormBody.AppendUrlEncoded(this.Username);
 			} else {
 				FormBody.Append("&username=");
-				FormBody.AppendUrlEncoded(this.P);
+				FormBody.AppendUrlEncoded(this.clientId);
 			}
 			FormBody.Append("&password=");
-			FormBody.AppendUrlEncoded(this.hdq);
-			if (this.f.Length > 0) {
+			FormBody.AppendUrlEncoded(this.clientSecret);
+			if (this.authorizationScope.Length > 0) {
 				FormBody.Append("&scope=");
-				FormBody.AppendUrlEncoded(this.f);
+				FormBody.AppendUrlEncoded(this.authorizationScope);
 			}
 			for (int FieldIndex = 0; FieldIndex < this.FormVarNames.Count(); FieldIndex++) {
 				FormBody.Append("&");
@@ -310,9 +310,9 @@ namespace CloudStorage {
 				FormBody.AppendUrlEncoded(this.FormVarValues.Get(FieldIndex));
 			}
 			try {
-				this.ir((this.Username.Length > 0) ? this.Username : this.P);
-				this.@in(this.hdq);
-				await this.PostFormAsync(this.hds, FormBody.GetText(),true);
+				this.ir((this.Username.Length > 0) ? this.Username : this.clientId);
+				this.@in(this.clientSecret);
+				await this.PostFormAsync(this.serverTokenUrl, FormBody.GetText(),true);
 			}
 			finally {
 				this.ir("");

@@ -34,43 +34,43 @@ namespace CloudStorage {
 		private readonly IOAuthEvents eventSink;
 
 		// Settings.
-		private string P = "";            // ClientId
-		private string hdq = "";          // ClientSecret
-		private string O = "";            // ServerAuthURL
-		private string hds = "";          // ServerTokenURL
-		private new string f = "";        // AuthorizationScope
-		private new string w = "";        // State
+		private string clientId = "";            // ClientId
+		private string clientSecret = "";          // ClientSecret
+		private string serverAuthUrl = "";            // ServerAuthURL
+		private string serverTokenUrl = "";          // ServerTokenURL
+		private new string authorizationScope = "";        // AuthorizationScope
+		private new string authState = "";        // State
 		private string redirectUri = "";  // ReturnURL
-		private string hdn = "";          // AuthorizationCode (or the device code)
-		private string hdm = "";          // AccessToken
-		private new string L = "";        // RefreshToken
-		private int hdz;                  // token type: 0 Bearer
+		private string authorizationCode = "";          // AuthorizationCode (or the device code)
+		private string currentAccessToken = "";          // AccessToken
+		private new string currentRefreshToken = "";        // RefreshToken
+		private int tokenType;                  // token type: 0 Bearer
 		private long tokenLifetime;       // expires_in, seconds
-		private string heg = "";          // response_type override
-		private string heq = "RS256";     // JWT signature algorithm
+		private string responseType = "";          // response_type override
+		private string jwtSignatureAlgorithm = "RS256";     // JWT signature algorithm
 		private string jwtJsonKey = "";
-		private string y = "";            // JWT assertion
-		private int c;                    // device code: seconds left
-		private new int m;                // client profile: 0 application, 1 web server, 2 device, 3 browserless, 4 JWT
+		private string jwtAssertion = "";            // JWT assertion
+		private int deviceSecondsLeft;                    // device code: seconds left
+		private new int clientProfile;                // client profile: 0 application, 1 web server, 2 device, 3 browserless, 4 JWT
 		private int grantMode;            // 0 authorization code, 1 implicit, 2 password, 3 client credentials, 4 admin consent
-		private bool hef;                 // the wait for the browser or the device is over
-		private long hee;                 // deadline of the browser wait (ms)
-		private readonly int asy = 1000;  // BrowserResponseTimeout unit (ms)
-		private bool hev;                 // admin consent given
-		private string XL = "";           // PKCE code verifier
-		private string Xi = "";           // token cache file
+		private bool waitOver;                 // the wait for the browser or the device is over
+		private long browserDeadline;                 // deadline of the browser wait (ms)
+		private readonly int timeoutUnitMs = 1000;  // BrowserResponseTimeout unit (ms)
+		private bool adminConsentGiven;                 // admin consent given
+		private string codeVerifier = "";           // PKCE code verifier
+		private string cacheFile = "";           // token cache file
 		private int webServerPort;
 		private bool webServerSsl;
 		private bool allowLaunchBrowser = true;
 		private string office365Resource = "";
 		private string pendingUserCode = "";
 		private string pendingDeviceCode = "";
-		private readonly ObjectList2 hdr = new ObjectList2();
-		private readonly XmlReader hdx = new XmlReader();
+		private readonly ObjectList2 responseFields = new ObjectList2();
+		private readonly XmlReader jsonReader = new XmlReader();
 		private readonly XmlReader JwtXPathSettings = new XmlReader();
-		private readonly ClientSession hdt;
-		private readonly List<string> hfc = new List<string>();
-		private readonly List<string> hfd = new List<string>();
+		private readonly ClientSession webServer;
+		private readonly List<string> cachedTokenKeys = new List<string>();
+		private readonly List<string> cachedTokenValues = new List<string>();
 		private readonly MessageBuffer CleanupHandler;
 		private MessageBuffer pollState { get { return CleanupHandler; } }
 		private object CachedTokenSource;
@@ -126,37 +126,37 @@ namespace CloudStorage {
 
 		public OAuthClient(object owner, object parent) : base(owner, parent) {
 			eventSink = owner as IOAuthEvents;
-			hdt = new ClientSession(this, awr);
+			webServer = new ClientSession(this, awr);
 			CleanupHandler = new MessageBuffer(this, awr);
 		}
 
 		// Settings under the names the component and the config level use.
-		public string GetClientId() { return P; }
-		public void SetClientId(string value) { P = value ?? ""; }
-		public string GetClientSecret() { return hdq; }
-		public void SetClientSecret(string value) { hdq = value ?? ""; }
-		public string GetServerAuthUrl() { return O; }
-		public void SetServerAuthUrl(string value) { O = value ?? ""; }
-		public string GetServerTokenUrl() { return hds; }
-		public void SetServerTokenUrl(string value) { hds = value ?? ""; }
-		public string GetAuthorizationScope() { return f; }
-		public void SetAuthorizationScope(string value) { f = value ?? ""; }
+		public string GetClientId() { return clientId; }
+		public void SetClientId(string value) { clientId = value ?? ""; }
+		public string GetClientSecret() { return clientSecret; }
+		public void SetClientSecret(string value) { clientSecret = value ?? ""; }
+		public string GetServerAuthUrl() { return serverAuthUrl; }
+		public void SetServerAuthUrl(string value) { serverAuthUrl = value ?? ""; }
+		public string GetServerTokenUrl() { return serverTokenUrl; }
+		public void SetServerTokenUrl(string value) { serverTokenUrl = value ?? ""; }
+		public string GetAuthorizationScope() { return authorizationScope; }
+		public void SetAuthorizationScope(string value) { authorizationScope = value ?? ""; }
 		public string GetReturnUrl() { return redirectUri; }
 		public void SetReturnUrl(string value) { redirectUri = value ?? ""; }
-		public string GetAuthorizationCode() { return hdn; }
-		public void SetAuthorizationCode(string value) { hdn = value ?? ""; }
-		public string GetRefreshToken() { return L; }
-		public void SetRefreshToken(string value) { L = value ?? ""; }
-		public int GetClientProfile() { return m; }
-		public void SetClientProfile(int value) { m = value; }
+		public string GetAuthorizationCode() { return authorizationCode; }
+		public void SetAuthorizationCode(string value) { authorizationCode = value ?? ""; }
+		public string GetRefreshToken() { return currentRefreshToken; }
+		public void SetRefreshToken(string value) { currentRefreshToken = value ?? ""; }
+		public int GetClientProfile() { return clientProfile; }
+		public void SetClientProfile(int value) { clientProfile = value; }
 		public int GetGrantType() { return grantMode; }
 		public void SetGrantType(int value) { grantMode = value; }
-		public string GetState() { return w; }
-		public void SetState(string value) { w = value ?? ""; }
-		public string GetAccessToken() { return hdm; }
-		public void SetAccessToken(string value) { hdm = value ?? ""; }
-		public string GetCacheFile() { return Xi; }
-		public void SetCacheFile(string value) { Xi = value ?? ""; }
+		public string GetState() { return authState; }
+		public void SetState(string value) { authState = value ?? ""; }
+		public string GetAccessToken() { return currentAccessToken; }
+		public void SetAccessToken(string value) { currentAccessToken = value ?? ""; }
+		public string GetCacheFile() { return cacheFile; }
+		public void SetCacheFile(string value) { cacheFile = value ?? ""; }
 		public void AddParam(string name, string value) { M(name, value); }
 		public string GetAuthorizationUrl() { return AuthorizationUrl; }
 
@@ -180,7 +180,7 @@ namespace CloudStorage {
 
 		/// <summary>Action 0 of the request loop: gets the token (kept bare) and makes "Bearer token" the request's Authorization.</summary>
 		protected internal override async Task u() {
-			string token = await AcquireTokenAsync(m == 0 || m == 3);
+			string token = await AcquireTokenAsync(clientProfile == 0 || clientProfile == 3);
 			GB(token.Length == 0 ? "" : "Bearer " + token);
 		}
 
@@ -222,33 +222,33 @@ namespace CloudStorage {
 			CachedTokenSource = CollectionUtil.i();
 			return StartWebServerAsync();
 		}
-		private Task fo() { return hdt.GetConnectionTimeout(); }
+		private Task fo() { return webServer.GetConnectionTimeout(); }
 		private Task uk() { return ResetAsync(); }
 		private Task fn(int seconds) { return DelayAsync(seconds * 1000); }
 		private void pE() { ResetPendingCodes(); }
 
 		// Token values.
-		private void a(string accessToken) { hdm = accessToken ?? ""; }
-		private void T(string refreshToken) { L = refreshToken ?? ""; }
-		private new string S() { return L; }
-		private void n(string tokenType) { hdz = StringUtil2.EqualsIgnoreCase((tokenType ?? "").Trim(), "Bearer") ? 0 : 1; }
-		private void r(string code) { hdn = code ?? ""; }
+		private void a(string accessToken) { currentAccessToken = accessToken ?? ""; }
+		private void T(string refreshToken) { currentRefreshToken = refreshToken ?? ""; }
+		private new string S() { return currentRefreshToken; }
+		private void n(string value) { tokenType = StringUtil2.EqualsIgnoreCase((value ?? "").Trim(), "Bearer") ? 0 : 1; }
+		private void r(string code) { authorizationCode = code ?? ""; }
 		private void Y(string expiresIn) {
 			long seconds;
 			tokenLifetime = long.TryParse((expiresIn ?? "").Trim(), out seconds) ? seconds : 0;
-			c = (int)Math.Min(int.MaxValue, tokenLifetime);
+			deviceSecondsLeft = (int)Math.Min(int.MaxValue, tokenLifetime);
 		}
 		private long pC() { return tokenLifetime; }
 		public long GetAccessTokenExpiration() { return tokenLifetime; }
-		private new string C() { return hdm; }
-		private string GetAuthorizationTokenType() { return hdz == 0 ? "Bearer" : "Unknown"; }
+		private new string C() { return currentAccessToken; }
+		private string GetAuthorizationTokenType() { return tokenType == 0 ? "Bearer" : "Unknown"; }
 		private void SetAuthorizationTokenType(string value) { n(value); }
 		private string GetWebServerResponse() { return ResponseSuccessMarkup; }
 		private void SetWebServerResponse(string value) { ResponseSuccessMarkup = value ?? ""; }
 		private string GetWebServerFailedResponse() { return ResponseFailureMarkup; }
 		private void SetWebServerFailedResponse(string value) { ResponseFailureMarkup = value ?? ""; }
-		private string GetJwtSignatureAlgorithm() { return heq; }
-		private void SetJwtSignatureAlgorithm(string value) { heq = value ?? ""; }
+		private string GetJwtSignatureAlgorithm() { return jwtSignatureAlgorithm; }
+		private void SetJwtSignatureAlgorithm(string value) { jwtSignatureAlgorithm = value ?? ""; }
 		private string GetJwtJsonKey() { return jwtJsonKey; }
 		private void SetJwtJsonKey(string value) { jwtJsonKey = value ?? ""; }
 		private string GetOffice365Resource() { return office365Resource; }
@@ -262,19 +262,19 @@ namespace CloudStorage {
 		/// <summary>An access token is expected from the flow (admin consent gives none).</summary>
 		private bool pb() { return grantMode != 4; }
 		/// <summary>Neither a client nor an authorization server is set.</summary>
-		private bool fd() { return string.IsNullOrEmpty(P) && string.IsNullOrEmpty(O); }
-		private string o() { return O; }
-		private void g(string serverAuthUrl) { O = serverAuthUrl ?? ""; }
+		private bool fd() { return string.IsNullOrEmpty(clientId) && string.IsNullOrEmpty(serverAuthUrl); }
+		private string o() { return serverAuthUrl; }
+		private void g(string value) { serverAuthUrl = value ?? ""; }
 		private string fT(string input) { return StringUtil2.T(input); }
 
 		// The client key of the token cache: grant type, client id, secret, URLs and scope.
 		private string M() { return grantMode.ToString(); }
-		private string x() { return P; }
-		private string l() { return hdq; }
-		private new string K() { return O; }
-		private string T() { return hds; }
-		private string b() { return f; }
-		private string fY() { return r(grantMode, P, hdq, O, hds, f); }
+		private string x() { return clientId; }
+		private string l() { return clientSecret; }
+		private new string K() { return serverAuthUrl; }
+		private string T() { return serverTokenUrl; }
+		private string b() { return authorizationScope; }
+		private string fY() { return r(grantMode, clientId, clientSecret, serverAuthUrl, serverTokenUrl, authorizationScope); }
 		/// <summary>The cache file's record header of a client.</summary>
 		private static string r(int grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
 			return "OauthGrantType=" + grantType + "\r\nOauthClientID=" + clientId + "\r\nOauthClientSecret=" + clientSecret + "\r\nOauthServerAuthURL=" + authUrl + "\r\nOauthServerTokenURL=" + tokenUrl + "\r\nOauthAuthorizationScope=" + scope + "\r\n";
@@ -304,19 +304,19 @@ namespace CloudStorage {
 		// Form fields and parameters.
 		/// <summary>The value of a field of the last token response (or of the return URL's query), "" when absent.</summary>
 		private string fK(string name) {
-			for (int i = 0; i < hdr.Count; i++) {
-				HttpHeader field = (HttpHeader)hdr[i];
+			for (int i = 0; i < responseFields.Count; i++) {
+				HttpHeader field = (HttpHeader)responseFields[i];
 				if (!field.GetFlag() && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return field.GetValue();
 			}
 			return "";
 		}
 		private string GetResponseField(string name) { return fK(name); }
 		/// <summary>The value of a field of the selected JSON node.</summary>
-		private string fj(string name) { return hdx.GetChildText(name); }
+		private string fj(string name) { return jsonReader.GetChildText(name); }
 		/// <summary>The index of a parameter (flagged entry) by name, -1 when there is none.</summary>
 		private int Y(string name, bool parameter) {
-			for (int i = 0; i < hdr.Count; i++) {
-				HttpHeader field = (HttpHeader)hdr[i];
+			for (int i = 0; i < responseFields.Count; i++) {
+				HttpHeader field = (HttpHeader)responseFields[i];
 				if (field.GetFlag() == parameter && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return i;
 			}
 			return -1;
@@ -325,8 +325,8 @@ namespace CloudStorage {
 		private void M(string name, object value) {
 			string text = value == null ? "" : value.ToString();
 			int index = Y(name, true);
-			if (index >= 0) ((HttpHeader)hdr[index]).SetValue(text);
-			else hdr.Add(new HttpHeader(name, text));
+			if (index >= 0) ((HttpHeader)responseFields[index]).SetValue(text);
+			else responseFields.Add(new HttpHeader(name, text));
 		}
 
 		/// <summary>Splits text at a separator into items.</summary>
@@ -363,13 +363,13 @@ namespace CloudStorage {
 
 		/// <summary>The PKCE code challenge of the verifier (made on first use): S256 or plain.</summary>
 		private string fW() {
-			if (XL.Length == 0) {
+			if (codeVerifier.Length == 0) {
 				byte[] random = new byte[32];
 				using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(random);
-				XL = Base64Url(random);
+				codeVerifier = Base64Url(random);
 			}
-			if (CodeChallengeMethod != 2) return XL;
-			using (SHA256 sha = SHA256.Create()) return Base64Url(sha.ComputeHash(Encoding.ASCII.GetBytes(XL)));
+			if (CodeChallengeMethod != 2) return codeVerifier;
+			using (SHA256 sha = SHA256.Create()) return Base64Url(sha.ComputeHash(Encoding.ASCII.GetBytes(codeVerifier)));
 		}
 		private static string Base64Url(byte[] data) {
 			return Convert.ToBase64String(data).TrimEnd('=').Replace('+', '-').Replace('/', '_');

@@ -84,18 +84,18 @@ namespace CloudStorage {
     /// </summary>
     internal async System.Threading.Tasks.Task LoadTokenFieldsAsync(string[] tokens, string[] refreshTokens, long[] timestamps, long[] expiresIn) {
       // An empty cache triggers a load first, so the lookup below sees the stored entries.
-      if (hfc.Count == 0) {
+      if (cachedTokenKeys.Count == 0) {
         await fS();
       }
       // hfd holds four strings per key in hfc: access token, refresh token, timestamp, expires-in.
       // Key index 2 maps to hfd[8..11].
-      int index = hfc.IndexOf(fY());
+      int index = cachedTokenKeys.IndexOf(fY());
       if (index >= 0) {
-        tokens[0] = hfd[index * 4];
-        refreshTokens[0] = hfd[index * 4 + 1];
+        tokens[0] = cachedTokenValues[index * 4];
+        refreshTokens[0] = cachedTokenValues[index * 4 + 1];
         // long.Parse throws on a non-numeric cached value.
-        timestamps[0] = long.Parse(hfd[index * 4 + 2]);
-        expiresIn[0] = long.Parse(hfd[index * 4 + 3]);
+        timestamps[0] = long.Parse(cachedTokenValues[index * 4 + 2]);
+        expiresIn[0] = long.Parse(cachedTokenValues[index * 4 + 3]);
       }
     }
 
@@ -104,21 +104,21 @@ namespace CloudStorage {
     /// and the cache stays empty.
     /// </summary>
     protected async System.Threading.Tasks.Task ReadTokenFileAsync() {
-      hfc.Clear();
-      hfd.Clear();
-      if (Xi.Length > 0) {
+      cachedTokenKeys.Clear();
+      cachedTokenValues.Clear();
+      if (cacheFile.Length > 0) {
         bool needsRewrite = false;
-        iT("Reading OAuth token information from file '" + Xi + "'.");
+        iT("Reading OAuth token information from file '" + cacheFile + "'.");
         try {
           try {
-            FileInfo fileHandle = new FileInfo(Xi);
+            FileInfo fileHandle = new FileInfo(cacheFile);
             if (fileHandle.Y() && fileHandle.a()) {
-              await ar(Xi);
+              await ar(cacheFile);
               // needsRewrite marks the span between the two locked calls, so the finally block
               // repeats the second call if reading throws in between.
               needsRewrite = true;
-              byte[] fileBytes = ChainValidator.ReadFile(Xi);
-              await ab(Xi);
+              byte[] fileBytes = ChainValidator.ReadFile(cacheFile);
+              await ab(cacheFile);
               needsRewrite = false;
               string fileText = StringUtil2.GetString(fileBytes);
               string grantType = "";
@@ -204,17 +204,17 @@ namespace CloudStorage {
               }
               string oauthClient = r(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
               await K(oauthClient, accessToken, refreshToken, long.Parse(timestamp), long.Parse(expiresIn), false);
-              iT("Loaded OAuth cache file '" + Xi + "' successfully.");
+              iT("Loaded OAuth cache file '" + cacheFile + "' successfully.");
             }
             else {
-              iT("File '" + Xi + "' doesn't exist.");
+              iT("File '" + cacheFile + "' doesn't exist.");
             }
           } catch (Exception caughtError) {
-            FireError(305, "Failed to read OAuth token information from file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
+            FireError(305, "Failed to read OAuth token information from file '" + cacheFile + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (needsRewrite) {
-            await ab(Xi);
+            await ab(cacheFile);
           }
         }
       }
@@ -225,26 +225,26 @@ namespace CloudStorage {
     /// "OauthToken=" line.
     /// </summary>
     protected async System.Threading.Tasks.Task WriteTokenFileAsync(string accountKey) {
-      if (Xi.Length != 0) {
+      if (cacheFile.Length != 0) {
         bool flag = false;
-        iT("Writing OAuth token information to file '" + Xi + "'.");
+        iT("Writing OAuth token information to file '" + cacheFile + "'.");
         try {
           try {
             // IndexOf returns -1 for an unknown key, giving a negative index into hfd; the
             // resulting exception is wrapped as ApiException 304.
-            int count = hfc.IndexOf(accountKey);
-            string key = accountKey + "OauthToken=" + hfd[count * 4] + "\r\nOauthRefreshToken=" + hfd[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + hfd[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + hfd[count * 4 + 3];
-            await ar(Xi);
+            int count = cachedTokenKeys.IndexOf(accountKey);
+            string key = accountKey + "OauthToken=" + cachedTokenValues[count * 4] + "\r\nOauthRefreshToken=" + cachedTokenValues[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + cachedTokenValues[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + cachedTokenValues[count * 4 + 3];
+            await ar(cacheFile);
             flag = true;
-            await WriteFileAsync(StringUtil2.Vu(key), Xi);
-            await ab(Xi);
+            await WriteFileAsync(StringUtil2.Vu(key), cacheFile);
+            await ab(cacheFile);
             flag = false;
           } catch (Exception caughtError) {
-            throw new ApiException(304, "Failed to write OAuth token information to file '" + Xi + "'. " + ApiException.ErrorMessage(caughtError));
+            throw new ApiException(304, "Failed to write OAuth token information to file '" + cacheFile + "'. " + ApiException.ErrorMessage(caughtError));
           }
         } finally {
           if (flag) {
-            await ab(Xi);
+            await ab(cacheFile);
           }
         }
       }
@@ -277,11 +277,11 @@ namespace CloudStorage {
     }
 
     public async System.Threading.Tasks.Task StartWebServerAsync() {
-      await hdt.K(WebServerHost, pN());
+      await webServer.K(WebServerHost, pN());
     }
 
     protected async System.Threading.Tasks.Task WaitForWebServerAsync() {
-      await hdt.I();
+      await webServer.I();
     }
 
     public async System.Threading.Tasks.Task GetOAuthAuthorizationURL() {
@@ -292,7 +292,7 @@ namespace CloudStorage {
 
     public async System.Threading.Tasks.Task OAuthConnect() {
       // Setting hef before delegating changes how the shared completion path runs for a connect.
-      hef = true;
+      waitOver = true;
       await ForwardBaseCompleteAsync();
     }
 
@@ -322,12 +322,12 @@ namespace CloudStorage {
       string errorDescription = "";
       responseText = responseText.Trim();
       if (responseText.StartsWith("{", StringComparison.Ordinal)) {
-        hdx.D();
-        hdx.b(true);
-        hdx.x(true);
-        await hdx.cM(responseText);
-        hdx.cY("/");
-        JsonNode jsonNode = hdx.v.S();
+        jsonReader.D();
+        jsonReader.b(true);
+        jsonReader.x(true);
+        await jsonReader.cM(responseText);
+        jsonReader.cY("/");
+        JsonNode jsonNode = jsonReader.v.S();
         while (jsonNode != null) {
           string key = jsonNode.M().ToLower(System.Globalization.CultureInfo.InvariantCulture);
           string value = jsonNode.Z();

@@ -34,14 +34,14 @@ internal partial class OAuthClient: HttpRequestSender {
     // Names are matched case-insensitively by lowercasing with the invariant culture.
     name = name.ToLower(System.Globalization.CultureInfo.InvariantCulture);
     index = Y(name, true);
-    if (index >= 0) ((HttpHeader)hdr[index]).SetValue(value);
-    else hdr.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
+    if (index >= 0) ((HttpHeader)responseFields[index]).SetValue(value);
+    else responseFields.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
   }
   private async Task CheckDeviceCodeAsync() {
     string url;
 
-    if (!string.IsNullOrEmpty(hdm)) return;
-    if (string.IsNullOrEmpty(hdn)) {
+    if (!string.IsNullOrEmpty(currentAccessToken)) return;
+    if (string.IsNullOrEmpty(authorizationCode)) {
       url = await fV();
       #pragma warning disable CS0618
       AuthorizationUrl = url;
@@ -103,29 +103,29 @@ internal partial class OAuthClient: HttpRequestSender {
     await SaveTokenRecordAsync(fY(), token, S(), timestamps[0], lifetimes[0], true);
     X(M(), x(), l(), K(), T(), b(), token, S(), timestamps[0], lifetimes[0]);
 
-    if (interactive && hdt.M()) await fo();
+    if (interactive && webServer.M()) await fo();
     return token;
   }
   private async Task SaveTokenRecordAsync(string key, string accessToken, string refreshToken, long issuedAt, long expiresIn, bool save) {
     // Each key in hfc owns four consecutive hfd entries (access token, refresh token, issue time,
     // lifetime), so key index i maps to hfd slots i*4 through i*4+3.
-    int index = hfc.IndexOf(key);
+    int index = cachedTokenKeys.IndexOf(key);
     if (index >= 0) {
       // The four slots are removed highest first so earlier removals do not shift the positions
       // still to be removed.
-      hfc.RemoveAt(index);
-      hfd.RemoveAt(index * 4 + 3);
-      hfd.RemoveAt(index * 4 + 2);
-      hfd.RemoveAt(index * 4 + 1);
-      hfd.RemoveAt(index * 4);
+      cachedTokenKeys.RemoveAt(index);
+      cachedTokenValues.RemoveAt(index * 4 + 3);
+      cachedTokenValues.RemoveAt(index * 4 + 2);
+      cachedTokenValues.RemoveAt(index * 4 + 1);
+      cachedTokenValues.RemoveAt(index * 4);
     }
     // A re-saved key moves to the end of both lists, keeping the one-key-to-four-entries
     // alignment.
-    hfc.Add(key);
-    hfd.Add(accessToken);
-    hfd.Add(refreshToken);
-    hfd.Add(issuedAt.ToString() ?? "");
-    hfd.Add(expiresIn.ToString() ?? "");
+    cachedTokenKeys.Add(key);
+    cachedTokenValues.Add(accessToken);
+    cachedTokenValues.Add(refreshToken);
+    cachedTokenValues.Add(issuedAt.ToString() ?? "");
+    cachedTokenValues.Add(expiresIn.ToString() ?? "");
     if (save) await aa(key);
   }
   private async Task<string> BuildAuthorizationUrlAsync() {
@@ -134,26 +134,26 @@ internal partial class OAuthClient: HttpRequestSender {
     int index;
     HttpHeader header;
 
-    if (string.IsNullOrEmpty(P)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
+    if (string.IsNullOrEmpty(clientId)) throw new ApiException(803, "The ClientId property must be set before calling this method.");
     if (grantMode != 4) {  // Not Admin Consent
-      if (string.IsNullOrEmpty(O)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
-      if (m == 2) {
+      if (string.IsNullOrEmpty(serverAuthUrl)) throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
+      if (clientProfile == 2) {
 
         await pR();
         if (StringUtil2.IsNullOrEmpty(fK("verification_url"))) return fK("verification_uri");
         return fK("verification_url");
 
       }
-      buffer.Set(O);
+      buffer.Set(serverAuthUrl);
       // Parameters are appended with '&' when ServerAuthURL already carries a query string,
       // otherwise with '?'.
-      buffer.Append(O.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
-      M("client_id", P);
-      if (StringUtil2.IsNullOrEmpty(heg)) M("response_type", fg(1) ? "token" : "code");
-      else M("response_type", heg);
+      buffer.Append(serverAuthUrl.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
+      M("client_id", clientId);
+      if (StringUtil2.IsNullOrEmpty(responseType)) M("response_type", fg(1) ? "token" : "code");
+      else M("response_type", responseType);
       M("redirect_uri", redirectUri);
-      M("scope", f);
-      M("state", w);
+      M("scope", authorizationScope);
+      M("state", authState);
       // The PKCE challenge is sent only for grant mode 0; the method name is added only for S256,
       // other non-zero methods send the challenge alone.
       if ((grantMode == 0) && (CodeChallengeMethod != 0)) {
@@ -165,12 +165,12 @@ internal partial class OAuthClient: HttpRequestSender {
       // Admin consent uses a fixed endpoint and sends only client id, redirect and state plus
       // flagged extra parameters.
       buffer.Set("https://login.microsoftonline.com/common/adminconsent?");
-      M("client_id", P);
+      M("client_id", clientId);
       M("redirect_uri", redirectUri);
-      M("state", w);
+      M("state", authState);
     }
-    for (index = 0; index < hdr.Count; index++) {
-      header = (HttpHeader)hdr[index];
+    for (index = 0; index < responseFields.Count; index++) {
+      header = (HttpHeader)responseFields[index];
       if (header.GetFlag()) {
         buffer.AppendUrlEncoded(header.x());
         buffer.Append('=');
@@ -186,18 +186,18 @@ internal partial class OAuthClient: HttpRequestSender {
   }
   private async Task<string> GetAuthorizationHeaderAsync() {
     string header;
-    hef = false;
-    if (string.IsNullOrEmpty(L)) {
-      if (m == 1) {
+    waitOver = false;
+    if (string.IsNullOrEmpty(currentRefreshToken)) {
+      if (clientProfile == 1) {
         await ff();
       }
-      else if (m == 2) {
+      else if (clientProfile == 2) {
         await fQ();
       }
-      else if (m == 4) {
+      else if (clientProfile == 4) {
         await fN();
       }
-      else if (m == 0 || m == 3) {
+      else if (clientProfile == 0 || clientProfile == 3) {
         if (grantMode == 1) {
           await fA();
         }
@@ -220,20 +220,20 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       await fm(true);
     }
-    if (pb() && string.IsNullOrEmpty(hdm)) throw new ApiException(801, "The server did not return an access token.");
+    if (pb() && string.IsNullOrEmpty(currentAccessToken)) throw new ApiException(801, "The server did not return an access token.");
     // Any non-zero token type is rejected; only Bearer is accepted.
-    if (hdz != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
+    if (tokenType != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)
-        header = "Bearer " + StringUtil2.W(3, hdm);
-    else header = "Bearer " + hdm;
+        header = "Bearer " + StringUtil2.W(3, currentAccessToken);
+    else header = "Bearer " + currentAccessToken;
     return header;
   }
   private async Task ClientCredentialsGrantAsync() {
     TextBuffer2 body = new TextBuffer2();
     body.Append("grant_type=client_credentials");
-    if (f.Length > 0) {
+    if (authorizationScope.Length > 0) {
       body.Append("&scope=");
-      body.AppendUrlEncoded(f);
+      body.AppendUrlEncoded(authorizationScope);
     }
     for (int index = 0; index < FormVarNames.Count(); index++) {
       body.Append("&");
@@ -244,9 +244,9 @@ internal partial class OAuthClient: HttpRequestSender {
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.
     try {
-      ir(P);
-      @in(hdq);
-      await e(hds, body.GetText(), true);
+      ir(clientId);
+      @in(clientSecret);
+      await e(serverTokenUrl, body.GetText(), true);
     }
     finally {
       ir("");

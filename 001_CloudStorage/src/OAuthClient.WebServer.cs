@@ -33,7 +33,7 @@ namespace CloudStorage
 
 			StringList2 pairs = new StringList2();
 			this.v(query, "&", pairs);
-			this.hdr.Clear();
+			this.responseFields.Clear();
 			{
 				StringList2 pair = new StringList2();
 				int pairIndex;
@@ -46,7 +46,7 @@ namespace CloudStorage
 					if (pair.Count() == 2)
 					{
 						pair.SetItem(1, StringUtil2.T(pair.Get(1)));
-						this.hdr.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
+						this.responseFields.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
 					}
 				}
 			}
@@ -55,7 +55,7 @@ namespace CloudStorage
 			{
 				
 				string key, value;
-				var headers = this.hdr;
+				var headers = this.responseFields;
 				int index;
 				for (index = 0; index < headers.Count; index++)
 				{
@@ -69,7 +69,7 @@ namespace CloudStorage
 					else if (key.Equals("admin_consent"))
 					{
 						succeeded = StringUtil2.EqualsIgnoreCase(value, "true");
-						this.hev = succeeded;
+						this.adminConsentGiven = succeeded;
 					}
 					else if (key.Equals("error"))
 					{
@@ -88,7 +88,7 @@ namespace CloudStorage
 				{
 					path = "/";
 					string key, value;
-					var headers = this.hdr;
+					var headers = this.responseFields;
 					int index;
 					for (index = 0; index < headers.Count; index++)
 					{
@@ -120,24 +120,24 @@ namespace CloudStorage
 				}
 				else
 				{
-					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.hdt.en() ? "https://" : "http://") + this.hdt.GetLocalHost() + ":" + this.hdt.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
+					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.webServer.en() ? "https://" : "http://") + this.webServer.GetLocalHost() + ":" + this.webServer.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
 					string reply = "HTTP/1.1 200 OK\r\nContent-Length: " + page.Length + "\r\nContent-Type: text/html\r\n";
 					reply = reply + "\r\n" + page;
-					await this.hdt.SendDataAsync(connectionId, StringUtil2.Vu(reply));
+					await this.webServer.SendDataAsync(connectionId, StringUtil2.Vu(reply));
 					return;
 				}
 			}
 			else
 			{
 				
-				var headers = this.hdr;
+				var headers = this.responseFields;
 				int index;
 				for (index = 0; index < headers.Count; index++)
 				{
 					HttpHeader header = ((HttpHeader)headers[index]);
 					if (StringUtil2.EqualsIgnoreCase((header.GetName()), "code"))
 					{
-						this.hdn = header.GetValue();
+						this.authorizationCode = header.GetValue();
 						succeeded = true;
 						break;
 					}
@@ -193,12 +193,12 @@ namespace CloudStorage
 
 			response += "\r\n" + responseBodies[0];
 
-			await this.hdt.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
-			await this.hdt.CloseConnectionAsync(connectionId);
+			await this.webServer.SendDataAsync(connectionId, StringUtil2.GetBytes(response));
+			await this.webServer.CloseConnectionAsync(connectionId);
 			if (!isError)
 			{
-				this.hdt.SetEnabled2(false);
-				await this.hdt.RestartAsync();
+				this.webServer.SetEnabled2(false);
+				await this.webServer.RestartAsync();
 			}
 		}
 

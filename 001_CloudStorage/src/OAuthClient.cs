@@ -272,7 +272,7 @@ namespace CloudStorage {
         {
             PollEngine pollResult;
             pollResult = new PollEngine().W(timeout);
-            while ((!this.hef && pollResult.I(PollEngine.Y()) > 0))
+            while ((!this.waitOver && pollResult.I(PollEngine.Y()) > 0))
             {
                 await this.k();
             }
@@ -280,12 +280,12 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task ObtainUserCode()
         {
-            if ((string.IsNullOrEmpty(this.P) == true))
+            if ((string.IsNullOrEmpty(this.clientId) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.O) == true))
+            if ((string.IsNullOrEmpty(this.serverAuthUrl) == true))
             {
                 throw new ApiException(802, "The ServerAuthURL property must be set before calling this method.");
             }
@@ -293,17 +293,17 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("client_id=");
-            body.AppendUrlEncoded(this.P);
-            if ((string.IsNullOrEmpty(this.f) == false))
+            body.AppendUrlEncoded(this.clientId);
+            if ((string.IsNullOrEmpty(this.authorizationScope) == false))
             {
                 body.Append("&scope=");
-                body.AppendUrlEncoded(this.f);
+                body.AppendUrlEncoded(this.authorizationScope);
             }
 
             // The reply fields read below must come from this request, so they are read only after
             // it completes.
-            await this.e(this.O, body.GetText(), true);
-            this.hdn = this.fK("device_code");
+            await this.e(this.serverAuthUrl, body.GetText(), true);
+            this.authorizationCode = this.fK("device_code");
             this.Y(this.fK("expires_in"));
             string interval;
             interval = this.fK("interval");
@@ -316,17 +316,17 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task PollDeviceToken()
         {
-            if ((string.IsNullOrEmpty(this.P) == true))
+            if ((string.IsNullOrEmpty(this.clientId) == true))
             {
                 throw new ApiException(803, "The ClientId property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.serverTokenUrl) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
 
-            if ((string.IsNullOrEmpty(this.hdn) == true))
+            if ((string.IsNullOrEmpty(this.authorizationCode) == true))
             {
                 throw new ApiException(809, "No AuthorizationCode specified. Call GetAuthorizationURL first to populate AuthorizationCode automatically.");
             }
@@ -334,13 +334,13 @@ namespace CloudStorage {
             TextBuffer2 body;
             body = new TextBuffer2();
             body.Append("code=");
-            body.AppendUrlEncoded(this.hdn);
+            body.AppendUrlEncoded(this.authorizationCode);
             body.Append("&client_id=");
-            body.AppendUrlEncoded(this.P);
-            if ((string.IsNullOrEmpty(this.hdq) == false))
+            body.AppendUrlEncoded(this.clientId);
+            if ((string.IsNullOrEmpty(this.clientSecret) == false))
             {
                 body.Append("&client_secret=");
-                body.AppendUrlEncoded(this.hdq);
+                body.AppendUrlEncoded(this.clientSecret);
             }
 
             body.Append("&grant_type=");
@@ -351,14 +351,14 @@ namespace CloudStorage {
             // Polling stops on cancellation (hef), when the remaining time c runs out, once hdm is
             // filled, or on any reply other than authorization_pending. For example, c = 600 with
             // PollingInterval = 5 allows at most 120 requests.
-            while ((!this.hef && this.c > 0 && string.IsNullOrEmpty(this.hdm) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
+            while ((!this.waitOver && this.deviceSecondsLeft > 0 && string.IsNullOrEmpty(this.currentAccessToken) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
             {
                 // The wait comes before each request, so even the first poll is delayed by one
                 // interval.
                 await this.fn(this.PollingInterval);
-                this.c = (this.c - this.PollingInterval);
+                this.deviceSecondsLeft = (this.deviceSecondsLeft - this.PollingInterval);
                 // The same body is sent on every poll.
-                await this.e(this.hds, body.GetText(), false);
+                await this.e(this.serverTokenUrl, body.GetText(), false);
                 error = this.fK("error");
             }
 
@@ -375,21 +375,21 @@ namespace CloudStorage {
             // The assertion flow (m == 4) skips the ClientId and AuthorizationCode checks, because
             // neither assertion body below uses the authorization code. ServerTokenURL is still
             // required for every flow.
-            if (!(this.m == 4))
+            if (!(this.clientProfile == 4))
             {
-                if ((string.IsNullOrEmpty(this.P) == true))
+                if ((string.IsNullOrEmpty(this.clientId) == true))
                 {
                     throw new ApiException(803, "The ClientId property must be set before calling this method.");
                 }
 
-                if ((isRefresh == false && string.IsNullOrEmpty(this.hdn) == true))
+                if ((isRefresh == false && string.IsNullOrEmpty(this.authorizationCode) == true))
                 {
                     throw new ApiException(809, "No AuthorizationCode specified.");
                 }
 
             }
 
-            if ((string.IsNullOrEmpty(this.hds) == true))
+            if ((string.IsNullOrEmpty(this.serverTokenUrl) == true))
             {
                 throw new ApiException(810, "The ServerTokenURL property must be set before calling this method.");
             }
@@ -400,18 +400,18 @@ namespace CloudStorage {
             // client_assertion. JwtServiceProvider 0 sends a jwt-bearer grant with the assertion
             // as assertion. Any other value adds nothing here, so the body holds only the extra
             // form variables.
-            if ((this.m == 4))
+            if ((this.clientProfile == 4))
             {
                 if ((this.JwtServiceProvider == 1))
                 {
                     body.Append("scope=");
-                    body.AppendUrlEncoded(this.f);
+                    body.AppendUrlEncoded(this.authorizationScope);
                     body.Append("&client_id=");
-                    body.AppendUrlEncoded(this.P);
+                    body.AppendUrlEncoded(this.clientId);
                     body.Append("&client_assertion_type=");
                     body.AppendUrlEncoded("urn:ietf:params:oauth:client-assertion-type:jwt-bearer");
                     body.Append("&client_assertion=");
-                    body.AppendUrlEncoded(this.y);
+                    body.AppendUrlEncoded(this.jwtAssertion);
                     body.Append("&grant_type=client_credentials");
                 }
                 else if ((this.JwtServiceProvider == 0))
@@ -419,7 +419,7 @@ namespace CloudStorage {
                     body.Append("grant_type=");
                     body.AppendUrlEncoded("urn:ietf:params:oauth:grant-type:jwt-bearer");
                     body.Append("&assertion=");
-                    body.AppendUrlEncoded(this.y);
+                    body.AppendUrlEncoded(this.jwtAssertion);
                 }
 
             }
@@ -428,12 +428,12 @@ namespace CloudStorage {
                 if ((isRefresh == true))
                 {
                     body.Append("refresh_token=");
-                    body.AppendUrlEncoded(this.L);
+                    body.AppendUrlEncoded(this.currentRefreshToken);
                 }
                 else
                 {
                     body.Append("code=");
-                    body.AppendUrlEncoded(this.hdn);
+                    body.AppendUrlEncoded(this.authorizationCode);
                     // IncludeEmptyRedirectUri makes an empty redirect_uri= field go out. Without
                     // it an empty redirect URI is left out of the body altogether.
                     if ((this.redirectUri.Length > 0 || this.IncludeEmptyRedirectUri))
@@ -450,17 +450,17 @@ namespace CloudStorage {
                 if ((this.AuthMethod == 1))
                 {
                     this.ig(0);
-                    this.ir(this.P);
-                    this.@in(this.hdq);
+                    this.ir(this.clientId);
+                    this.@in(this.clientSecret);
                 }
                 else
                 {
                     body.Append("&client_id=");
-                    body.AppendUrlEncoded(this.P);
-                    if ((string.IsNullOrEmpty(this.hdq) == false))
+                    body.AppendUrlEncoded(this.clientId);
+                    if ((string.IsNullOrEmpty(this.clientSecret) == false))
                     {
                         body.Append("&client_secret=");
-                        body.AppendUrlEncoded(this.hdq);
+                        body.AppendUrlEncoded(this.clientSecret);
                     }
 
                 }
@@ -471,7 +471,7 @@ namespace CloudStorage {
                 if ((this.grantMode == 0 && this.CodeChallengeMethod != 0))
                 {
                     body.Append("&code_verifier=");
-                    body.AppendUrlEncoded(this.XL);
+                    body.AppendUrlEncoded(this.codeVerifier);
                 }
 
                 body.Append(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
@@ -496,10 +496,10 @@ namespace CloudStorage {
                 body.AppendUrlEncoded(this.FormVarValues.Get(index));
             }
 
-            await this.e(this.hds, body.GetText(), true);
+            await this.e(this.serverTokenUrl, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
             // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
-            if ((isRefresh == false && string.IsNullOrEmpty(this.hdm) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
+            if ((isRefresh == false && string.IsNullOrEmpty(this.currentAccessToken) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
             {
                 await this.fC();
             }
@@ -516,7 +516,7 @@ namespace CloudStorage {
             try
             {
                 await this.uk();
-                this.GB(String.Concat("Bearer ", StringUtil2.W(3, this.hdm)));
+                this.GB(String.Concat("Bearer ", StringUtil2.W(3, this.currentAccessToken)));
                 this.LW("https://api.office.com/discovery/v2.0/me/services");
                 await this.LY(1);
             }
@@ -543,17 +543,17 @@ namespace CloudStorage {
             json = json.Trim();
             if ((json.StartsWith("{", StringComparison.Ordinal) == true))
             {
-                this.hdx.D();
-                this.hdx.b(true);
-                this.hdx.x(true);
-                await this.hdx.cM(json);
+                this.jsonReader.D();
+                this.jsonReader.b(true);
+                this.jsonReader.x(true);
+                await this.jsonReader.cM(json);
                 string valuePath;
                 valuePath = "/json/value";
-                if ((this.hdx.cU(valuePath) == true))
+                if ((this.jsonReader.cU(valuePath) == true))
                 {
-                    this.hdx.cY(valuePath);
+                    this.jsonReader.cY(valuePath);
                     int count;
-                    count = this.hdx.Lm();
+                    count = this.jsonReader.Lm();
                     int index;
                     index = 1;
                     // The array positions are 1-based, so the loop runs from 1 through count
@@ -562,7 +562,7 @@ namespace CloudStorage {
                     {
                         string itemPath;
                         itemPath = String.Concat(valuePath, ("/["), index.ToString(), ("]"));
-                        this.hdx.cY(itemPath);
+                        this.jsonReader.cY(itemPath);
                         string capability;
                         capability = this.fj(("capability"));
                         string apiVersion;
