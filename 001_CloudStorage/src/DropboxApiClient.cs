@@ -86,7 +86,7 @@ namespace CloudStorage {
       thumbnailSize = 1;
       SetRequestContentType("application/json");
 
-      account.x();
+      account.Clear();
       listCursor.Clear();
       createLinkExpiration.Clear();
       createLinkPassword.Clear();
@@ -342,11 +342,11 @@ namespace CloudStorage {
 
     protected internal override string GetOrSetProperty(ConfigLine setting) {
       if (setting.Is("AccountHomeNamespace") && setting.IsGet()) {
-        return account.K();
+        return account.HomeNamespace();
       } else if (setting.Is("AccountHomePath") && setting.IsGet()) {
-        return account.a();
+        return account.HomePath();
       } else if (setting.Is("AccountRootNamespace") && setting.IsGet()) {
-        return account.n();
+        return account.RootNamespace();
       } else if (setting.Is("AllowCopySharedFolders")) {
         if (setting.IsGet()) return allowCopySharedFolders ? "True" : "False";
         allowCopySharedFolders = setting.BoolValue();
@@ -501,9 +501,9 @@ namespace CloudStorage {
       GetCachedMetadata(path.GetText(), metadata);
       // A folder is downloaded as a zip, and only when AllowFolderDownloads is set. A file with an
       // export format is fetched from the export endpoint.
-      var isFolder = metadata.XX() == 1;
+      var isFolder = metadata.ItemType() == 1;
       if (isFolder && !allowFolderDownloads) throw new ServiceException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
-      var isExport = (!isFolder && GetLength(metadata.a()) > 0);
+      var isExport = (!isFolder && GetLength(metadata.ExportAs()) > 0);
       base.ResetHeaderWriter();
       HeaderWriter.BeginObject();
       WriteRaw("path", path.GetText());
@@ -527,13 +527,13 @@ namespace CloudStorage {
           var extension = new TextBuffer();
           var localFile = new TextBuffer();
           extension.Set(".");
-          extension.Append(metadata.a());
+          extension.Append(metadata.ExportAs());
           extension.ToLower();
           localFile.Set(LocalFileName.a());
           localFile.ToLower();
           if (!localFile.EndsWith(extension.GetText())) {
             LocalFileName.U(".");
-            LocalFileName.U(metadata.a());
+            LocalFileName.U(metadata.ExportAs());
             SetLocalFileName(LocalFileName);
           }
         }
@@ -557,7 +557,7 @@ namespace CloudStorage {
       try {
         N = true;
         ClearParams();
-        account.x();
+        account.Clear();
         omitContentType = true;
         SendTextRequest("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
         ParseAccount(account);
@@ -600,7 +600,7 @@ namespace CloudStorage {
       GetMetadata(path.GetText(), metadata);
       resources.Clear();
       resources.Add(metadata);
-      FireResourceList(metadata.H(), metadata.I(), metadata.r(), metadata.XX(), metadata.Y(), metadata.Xl(), metadata.C(), metadata.n(), metadata.o(), metadata.F());
+      FireResourceList(metadata.Id(), metadata.Name(), metadata.PathLower(), metadata.ItemType(), metadata.ModifiedTime(), metadata.Size(), metadata.Sharing(), metadata.Revision(), metadata.ContentHash(), metadata.Deleted());
     }
 
     public void ListFolderPage(string folder) {
@@ -877,7 +877,7 @@ namespace CloudStorage {
         var resource = (ResourceMetadata)resources[index];
         // A cached entry matches on its id, its lowercase path (compared with r) or its revision.
         // A hit avoids a get_metadata round trip before a download.
-        if (!(Compare(path, resource.H()) != 0 && Compare(path, resource.r()) != 0) || Compare(path, resource.n()) == 0) return resource;
+        if (!(Compare(path, resource.Id()) != 0 && Compare(path, resource.PathLower()) != 0) || Compare(path, resource.Revision()) == 0) return resource;
 
         index++;
       }
@@ -887,7 +887,7 @@ namespace CloudStorage {
     private void GetCachedMetadata(string path, ResourceMetadata result) {
       var cached = FindCachedResource(path);
       if (cached != null) {
-        result.PX(cached);
+        result.CopyFrom(cached);
       }
       else {
         GetMetadata(path, result);
@@ -1148,70 +1148,70 @@ namespace CloudStorage {
 
     private void ParseAccount(AccountData target) {
       if (PathExists("/json/country")) {
-        target.U(NodeText());
+        target.SetCountry(NodeText());
       }
       if (PathExists("/json/name/display_name")) {
-        target.b(NodeText());
+        target.SetDisplayName(NodeText());
       }
       if (PathExists("/json/email")) {
-        target.T(NodeText());
+        target.SetEmail(NodeText());
       }
       if (PathExists("/json/name/given_name")) {
-        target.l(NodeText());
+        target.SetGivenName(NodeText());
       }
       if (PathExists("/json/root_info/home_path")) {
-        target.v(NodeText());
+        target.SetHomePath(NodeText());
       }
       if (PathExists("/json/root_info/home_namespace_id")) {
-        target.r(NodeText());
+        target.SetHomeNamespace(NodeText());
       }
       if (PathExists("/json/account_id")) {
-        target.I(NodeText());
+        target.SetAccountId(NodeText());
       }
       if (PathExists("/json/name/surname")) {
-        target.a(NodeText());
+        target.SetSurname(NodeText());
       }
       if (PathExists("/json/root_info/root_namespace_id")) {
-        target.x(NodeText());
+        target.SetRootNamespace(NodeText());
       }
       if (PathExists("/json/team/id")) {
-        target.W(NodeText());
+        target.SetTeamId(NodeText());
       }
       if (PathExists("/json/team_member_id")) {
-        target.H(NodeText());
+        target.SetTeamMemberId(NodeText());
       }
       if (PathExists("/json/team/name")) {
-        target.K(NodeText());
+        target.SetTeamName(NodeText());
       }
       if (PathExists("/json/account_type/.tag")) {
-        target.Z(ParseAccountType(NodeText()));
+        target.SetAccountType(ParseAccountType(NodeText()));
       }
     }
 
     private void ParseSpaceUsage(AccountData target) {
       if (PathExists("/json/used")) {
-        target.NU(ReadLong());
+        target.SetUsed(ReadLong());
       }
       SetPath("/json/allocation/.tag");
       if (Compare("individual", NodeText()) == 0) {
         if (PathExists("/json/allocation/allocated")) {
-          target.S(ReadLong());
+          target.SetAllocated(ReadLong());
         }
       }
       else {
         if (PathExists("/json/allocation/allocated")) {
-          target.Y(ReadLong());
+          target.SetTeamAllocated(ReadLong());
         }
         if (PathExists("/json/allocation/used")) {
-          target.J(ReadLong());
+          target.SetTeamUsed(ReadLong());
         }
         if (PathExists("/json/allocation/user_within_team_space_allocated")) {
-          target.S(ReadLong());
+          target.SetAllocated(ReadLong());
         }
         // When the team response gives no per-user allocation, the team allocation is used in its
         // place.
-        if (target.jR() == 0L) {
-          target.S(target.jI());
+        if (target.Allocated() == 0L) {
+          target.SetAllocated(target.TeamAllocated());
         }
       }
     }
@@ -1230,10 +1230,10 @@ namespace CloudStorage {
         path.Format(matches ? "/json/matches/[%d]/metadata/metadata" : "/json/entries/[%d]", index);
         ParseResource(path.GetText(), resource);
         if (deleted) {
-          resource.Pw(true);
+          resource.SetDeleted(true);
         }
         resources.Add(resource);
-        FireResourceList(resource.H(), resource.I(), resource.r(), resource.XX(), resource.Y(), resource.Xl(), resource.C(), resource.n(), resource.o(), resource.F());
+        FireResourceList(resource.Id(), resource.Name(), resource.PathLower(), resource.ItemType(), resource.ModifiedTime(), resource.Size(), resource.Sharing(), resource.Revision(), resource.ContentHash(), resource.Deleted());
         index++;
       }
     }
@@ -1243,55 +1243,55 @@ namespace CloudStorage {
       var isFile = true;
       if (PathExistsWithSuffix(path, "/.tag")) {
         text.Set(NodeText());
-        result.Pw(text.EqualsIgnoreCase("deleted"));
+        result.SetDeleted(text.EqualsIgnoreCase("deleted"));
         isFile = (text.EqualsIgnoreCase("folder") == false ? true : false);
       }
-      result.PQ((isFile ? 0 : 1));
+      result.SetItemType((isFile ? 0 : 1));
       if (PathExistsWithSuffix(path, "/name")) {
-        result.Pj(NodeText());
+        result.SetName(NodeText());
       }
       if (PathExistsWithSuffix(path, "/path_lower")) {
-        result.Pi(NodeText());
+        result.SetPathLower(NodeText());
       }
       // Deleted entries carry only a name and a path, so parsing stops there.
-      if (result.F()) return;
+      if (result.Deleted()) return;
 
       if (PathExistsWithSuffix(path, "/id")) {
-        result.PB(NodeText());
+        result.SetId(NodeText());
       }
-      result.PO(0);
+      result.SetSharing(0);
       if (PathExistsWithSuffix(path, "/sharing_info")) {
         // Traverse-only and no-access are checked only for folders, and only the first true flag
         // is kept. Read-only applies to both files and folders.
         if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/traverse_only") && IsTrue()) {
-          result.PO(2);
+          result.SetSharing(2);
         }
         else if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/no_access") && IsTrue()) {
-          result.PO(3);
+          result.SetSharing(3);
         }
         else if (PathExistsWithSuffix(path, "/sharing_info/read_only") && IsTrue()) {
-          result.PO(1);
+          result.SetSharing(1);
         }
         if (isFile == false && PathExistsWithSuffix(path, "/sharing_info/shared_folder_id")) {
-          result.Pf(NodeText());
+          result.SetSharedFolderId(NodeText());
         }
         if (PathExistsWithSuffix(path, "/sharing_info/parent_shared_folder_id")) {
-          result.Ph(NodeText());
+          result.SetParentSharedFolderId(NodeText());
         }
       }
       if (!isFile) return;
 
       if (PathExistsWithSuffix(path, "/client_modified")) {
-        result.Ps(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        result.SetClientModified(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/export_info/export_as")) {
-        result.PN(NodeText());
+        result.SetExportAs(NodeText());
       }
       if (PathExistsWithSuffix(path, "/content_hash")) {
-        result.PP(NodeText());
+        result.SetContentHash(NodeText());
       }
       if (PathExistsWithSuffix(path, "/server_modified")) {
-        result.PL(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
+        result.SetServerModified(ConvertDate(NodeText(), "yyyy-MM-ddTHH:mm:ssZ", dateFormat.GetText()));
       }
       if (PathExistsWithSuffix(path, "/rev")) {
         text.Set("rev:");
@@ -1299,11 +1299,11 @@ namespace CloudStorage {
         // not stored.
         text.Append(NodeText());
         if (text.Length() > 4) {
-          result.PR(text.GetText());
+          result.SetRevision(text.GetText());
         }
       }
       if (PathExistsWithSuffix(path, "/size")) {
-        result.Pm(ReadLong());
+        result.SetSize(ReadLong());
       }
     }
 
@@ -1317,7 +1317,7 @@ namespace CloudStorage {
         path.Format("/json/links/[%d]", index);
         ParseSharedLink(path.GetText(), link);
         sharedLinks.Add(link);
-        FireSharedLinkList(link.g(), link.I(), link.b(), link.x(), link.S(), link.e(), link.M());
+        FireSharedLinkList(link.Expires(), link.Id(), link.Name(), link.Path(), link.ItemType(), link.Visibility(), link.Url());
         index++;
       }
     }
@@ -1325,27 +1325,27 @@ namespace CloudStorage {
     private void ParseSharedLink(string path, SharedLinkInfo result) {
       if (!PathExistsWithSuffix(path, "/.tag")) throw new ServiceException(600, "Cannot parse shared link.");
 
-      result.H((Compare("file", NodeText()) == 0 ? 0 : 1));
+      result.SetItemType((Compare("file", NodeText()) == 0 ? 0 : 1));
       if (PathExistsWithSuffix(path, "/link_permissions/can_revoke")) {
-        result.S(IsTrue());
+        result.SetCanRevoke(IsTrue());
       }
       if (PathExistsWithSuffix(path, "/expires")) {
-        result.o(NodeText());
+        result.SetExpires(NodeText());
       }
       if (PathExistsWithSuffix(path, "/id")) {
-        result.b(NodeText());
+        result.SetId(NodeText());
       }
       if (PathExistsWithSuffix(path, "/name")) {
-        result.q(NodeText());
+        result.SetName(NodeText());
       }
       if (PathExistsWithSuffix(path, "/path_lower")) {
-        result.K(NodeText());
+        result.SetPath(NodeText());
       }
       if (PathExistsWithSuffix(path, "/url")) {
-        result.Y(NodeText());
+        result.SetUrl(NodeText());
       }
       if (PathExistsWithSuffix(path, "/link_permissions/resolved_visibility/.tag")) {
-        result.C(ParseVisibility(NodeText()));
+        result.SetVisibility(ParseVisibility(NodeText()));
       }
     }
 
@@ -1359,7 +1359,7 @@ namespace CloudStorage {
       // path replaces the id in the buffer.
       id.KeepRange(0, id.IndexOf('/'));
       GetMetadata(id.GetText(), metadata);
-      path.Replace(id.GetText(), metadata.r());
+      path.Replace(id.GetText(), metadata.PathLower());
     }
 
     private void UploadResource(string path, string mode) {

@@ -13,28 +13,28 @@ namespace CloudStorage {
 		private int accountType;
 		private long used, allocated, teamAllocated, teamUsed;
 		/// <summary>Forgets everything.</summary>
-		public void x() {
+		public void Clear() {
 			country = displayName = email = givenName = surname = accountId = homePath = homeNamespace = rootNamespace = teamId = teamMemberId = teamName = "";
 			accountType = 0; used = allocated = teamAllocated = teamUsed = 0;
 		}
-		public void U(string v) { country = v; } public string Country() { return country; }
-		public void b(string v) { displayName = v; } public string DisplayName() { return displayName; }
-		public void T(string v) { email = v; } public string Email() { return email; }
-		public void l(string v) { givenName = v; } public string GivenName() { return givenName; }
-		public void a(string v) { surname = v; } public string Surname() { return surname; }
-		public void I(string v) { accountId = v; } public string AccountId() { return accountId; }
-		public void v(string v) { homePath = v; } public string a() { return homePath; }
-		public void r(string v) { homeNamespace = v; } public string K() { return homeNamespace; }
-		public void x(string v) { rootNamespace = v; } public string n() { return rootNamespace; }
-		public void W(string v) { teamId = v; } public string TeamId() { return teamId; }
-		public void H(string v) { teamMemberId = v; } public string TeamMemberId() { return teamMemberId; }
-		public void K(string v) { teamName = v; } public string TeamName() { return teamName; }
-		public void Z(int v) { accountType = v; } public int AccountType() { return accountType; }
-		public void NU(long v) { used = v; } public long Used() { return used; }
+		public void SetCountry(string v) { country = v; } public string Country() { return country; }
+		public void SetDisplayName(string v) { displayName = v; } public string DisplayName() { return displayName; }
+		public void SetEmail(string v) { email = v; } public string Email() { return email; }
+		public void SetGivenName(string v) { givenName = v; } public string GivenName() { return givenName; }
+		public void SetSurname(string v) { surname = v; } public string Surname() { return surname; }
+		public void SetAccountId(string v) { accountId = v; } public string AccountId() { return accountId; }
+		public void SetHomePath(string v) { homePath = v; } public string HomePath() { return homePath; }
+		public void SetHomeNamespace(string v) { homeNamespace = v; } public string HomeNamespace() { return homeNamespace; }
+		public void SetRootNamespace(string v) { rootNamespace = v; } public string RootNamespace() { return rootNamespace; }
+		public void SetTeamId(string v) { teamId = v; } public string TeamId() { return teamId; }
+		public void SetTeamMemberId(string v) { teamMemberId = v; } public string TeamMemberId() { return teamMemberId; }
+		public void SetTeamName(string v) { teamName = v; } public string TeamName() { return teamName; }
+		public void SetAccountType(int v) { accountType = v; } public int AccountType() { return accountType; }
+		public void SetUsed(long v) { used = v; } public long Used() { return used; }
 		/// <summary>The space allocated to the user.</summary>
-		public void S(long v) { allocated = v; } public long jR() { return allocated; }
-		public void Y(long v) { teamAllocated = v; } public long jI() { return teamAllocated; }
-		public void J(long v) { teamUsed = v; } public long TeamUsed() { return teamUsed; }
+		public void SetAllocated(long v) { allocated = v; } public long Allocated() { return allocated; }
+		public void SetTeamAllocated(long v) { teamAllocated = v; } public long TeamAllocated() { return teamAllocated; }
+		public void SetTeamUsed(long v) { teamUsed = v; } public long TeamUsed() { return teamUsed; }
 	}
 
 	/// <summary>A Dropbox file or folder entry (setters as ParseResource calls them, getters as the listing event reads them).</summary>
@@ -44,25 +44,25 @@ namespace CloudStorage {
 		private int type, sharing;
 		private long size;
 		private bool deleted;
-		public void PB(string v) { id = v; } public string H() { return id; }
-		public void Pj(string v) { name = v; } public string I() { return name; }
-		public void Pi(string v) { pathLower = v; } public string r() { return pathLower; }
+		public void SetId(string v) { id = v; } public string Id() { return id; }
+		public void SetName(string v) { name = v; } public string Name() { return name; }
+		public void SetPathLower(string v) { pathLower = v; } public string PathLower() { return pathLower; }
 		/// <summary>0 file, 1 folder.</summary>
-		public void PQ(int v) { type = v; } public int XX() { return type; }
-		public void Ps(string v) { clientModified = v; }
-		public void PL(string v) { serverModified = v; }
+		public void SetItemType(int v) { type = v; } public int ItemType() { return type; }
+		public void SetClientModified(string v) { clientModified = v; }
+		public void SetServerModified(string v) { serverModified = v; }
 		/// <summary>The modification time: the client's when it set one, else the server's.</summary>
-		public string Y() { return clientModified.Length > 0 ? clientModified : serverModified; }
-		public void Pm(long v) { size = v; } public long Xl() { return size; }
+		public string ModifiedTime() { return clientModified.Length > 0 ? clientModified : serverModified; }
+		public void SetSize(long v) { size = v; } public long Size() { return size; }
 		/// <summary>0 none, 1 read-only, 2 traverse-only, 3 no access.</summary>
-		public void PO(int v) { sharing = v; } public int C() { return sharing; }
-		public void PR(string v) { revision = v; } public string n() { return revision; }
-		public void PP(string v) { contentHash = v; } public string o() { return contentHash; }
-		public void Pw(bool v) { deleted = v; } public bool F() { return deleted; }
-		public void PN(string v) { exportAs = v; } public string a() { return exportAs; }
-		public void Pf(string v) { sharedFolderId = v; }
-		public void Ph(string v) { parentSharedFolderId = v; }
-		public void PX(ResourceMetadata o) {
+		public void SetSharing(int v) { sharing = v; } public int Sharing() { return sharing; }
+		public void SetRevision(string v) { revision = v; } public string Revision() { return revision; }
+		public void SetContentHash(string v) { contentHash = v; } public string ContentHash() { return contentHash; }
+		public void SetDeleted(bool v) { deleted = v; } public bool Deleted() { return deleted; }
+		public void SetExportAs(string v) { exportAs = v; } public string ExportAs() { return exportAs; }
+		public void SetSharedFolderId(string v) { sharedFolderId = v; }
+		public void SetParentSharedFolderId(string v) { parentSharedFolderId = v; }
+		public void CopyFrom(ResourceMetadata o) {
 			id = o.id; name = o.name; pathLower = o.pathLower; sharedFolderId = o.sharedFolderId; parentSharedFolderId = o.parentSharedFolderId;
 			clientModified = o.clientModified; serverModified = o.serverModified; exportAs = o.exportAs; contentHash = o.contentHash; revision = o.revision;
 			type = o.type; sharing = o.sharing; size = o.size; deleted = o.deleted;
@@ -74,14 +74,14 @@ namespace CloudStorage {
 		private string expires = "", id = "", name = "", path = "", url = "";
 		private int type, visibility;
 		private bool canRevoke;
-		public void o(string v) { expires = v; } public string g() { return expires; }
-		public void b(string v) { id = v; } public string I() { return id; }
-		public void q(string v) { name = v; } public string b() { return name; }
-		public void K(string v) { path = v; } public string x() { return path; }
+		public void SetExpires(string v) { expires = v; } public string Expires() { return expires; }
+		public void SetId(string v) { id = v; } public string Id() { return id; }
+		public void SetName(string v) { name = v; } public string Name() { return name; }
+		public void SetPath(string v) { path = v; } public string Path() { return path; }
 		/// <summary>0 file, 1 folder.</summary>
-		public void H(int v) { type = v; } public int S() { return type; }
-		public void C(int v) { visibility = v; } public int e() { return visibility; }
-		public void Y(string v) { url = v; } public string M() { return url; }
-		public void S(bool v) { canRevoke = v; } public bool CanRevoke() { return canRevoke; }
+		public void SetItemType(int v) { type = v; } public int ItemType() { return type; }
+		public void SetVisibility(int v) { visibility = v; } public int Visibility() { return visibility; }
+		public void SetUrl(string v) { url = v; } public string Url() { return url; }
+		public void SetCanRevoke(bool v) { canRevoke = v; } public bool CanRevoke() { return canRevoke; }
 	}
 }
