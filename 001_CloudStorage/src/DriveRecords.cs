@@ -11,17 +11,17 @@ namespace CloudStorage {
 		private string id = "", name = "", description = "", ownerId = "", ownerName = "";
 		private long deleted, remaining, total, used;
 		private int state, driveType;
-		public void r(string v) { id = v; } public string l() { return id; }
-		public void K(string v) { name = v; } public string W() { return name; }
-		public void D(string v) { description = v; } public string b() { return description; }
-		public void b(int v) { driveType = v; } public int K() { return driveType; }
-		public void e(string v) { ownerId = v; } public string U() { return ownerId; }
-		public void W(string v) { ownerName = v; } public string p() { return ownerName; }
-		public void n(long v) { deleted = v; } public long Deleted() { return deleted; }
-		public void J(long v) { remaining = v; } public long Remaining() { return remaining; }
-		public void I(long v) { total = v; } public long Total() { return total; }
-		public void o(long v) { used = v; } public long Used() { return used; }
-		public void C(int v) { state = v; } public int State() { return state; }
+		public void SetId(string v) { id = v; } public string Id() { return id; }
+		public void SetName(string v) { name = v; } public string Name() { return name; }
+		public void SetDescription(string v) { description = v; } public string Description() { return description; }
+		public void SetDriveType(int v) { driveType = v; } public int DriveType() { return driveType; }
+		public void SetOwnerId(string v) { ownerId = v; } public string OwnerId() { return ownerId; }
+		public void SetOwnerName(string v) { ownerName = v; } public string OwnerName() { return ownerName; }
+		public void SetDeleted(long v) { deleted = v; } public long Deleted() { return deleted; }
+		public void SetRemaining(long v) { remaining = v; } public long Remaining() { return remaining; }
+		public void SetTotal(long v) { total = v; } public long Total() { return total; }
+		public void SetUsed(long v) { used = v; } public long Used() { return used; }
+		public void SetState(int v) { state = v; } public int State() { return state; }
 	}
 
 	/// <summary>A drive item (file or folder) as read from Graph (setters as ReadResource calls them, getters as
@@ -33,30 +33,30 @@ namespace CloudStorage {
 		private long size;
 		private int type, childCount, hashIndex;
 		private bool deleted;
-		public void U(string v) { id = v; } public string Z() { return id; }
-		public void H(string v) { name = v; } public string pv() { return name; }
-		public void ll(string v) { path = v; } public string pj() { return path; }
-		public void lW(string v) { parentPath = v; } public string pa() { return parentPath; }
-		public void D(string v) { parentId = v; } public string pc() { return parentId; }
-		public void v(string v) { driveId = v; } public string DriveId() { return driveId; }
-		public void Y(string v) { description = v; } public string U() { return description; }
-		public void n(string v) { created = v; } public string l() { return created; }
-		public void b(string v) { modified = v; } public string pp() { return modified; }
+		public void SetId(string v) { id = v; } public string Id() { return id; }
+		public void SetName(string v) { name = v; } public string Name() { return name; }
+		public void SetPath(string v) { path = v; } public string Path() { return path; }
+		public void SetParentPath(string v) { parentPath = v; } public string ParentPath() { return parentPath; }
+		public void SetParentId(string v) { parentId = v; } public string ParentId() { return parentId; }
+		public void SetDriveId(string v) { driveId = v; } public string DriveId() { return driveId; }
+		public void SetDescription(string v) { description = v; } public string Description() { return description; }
+		public void SetCreated(string v) { created = v; } public string Created() { return created; }
+		public void SetModified(string v) { modified = v; } public string Modified() { return modified; }
 		/// <summary>The file-system times the client set (fileSystemInfo).</summary>
-		public void l(string v) { fsCreated = v; } public string a() { return fsCreated; }
-		public void p(string v) { fsModified = v; } public string q() { return fsModified; }
-		public void M(string v) { eTag = v; } public string F() { return eTag; }
-		public void q(string v) { mimeType = v; } public string MimeType() { return mimeType; }
-		public void li(string v) { webUrl = v; } public string WebUrl() { return webUrl; }
-		public void lE(long v) { size = v; } public long pN() { return size; }
+		public void SetFileSystemCreated(string v) { fsCreated = v; } public string FileSystemCreated() { return fsCreated; }
+		public void SetFileSystemModified(string v) { fsModified = v; } public string FileSystemModified() { return fsModified; }
+		public void SetETag(string v) { eTag = v; } public string ETag() { return eTag; }
+		public void SetMimeType(string v) { mimeType = v; } public string MimeType() { return mimeType; }
+		public void SetWebUrl(string v) { webUrl = v; } public string WebUrl() { return webUrl; }
+		public void SetSize(long v) { size = v; } public long Size() { return size; }
 		/// <summary>0 file, 1 folder.</summary>
-		public void lJ(int v) { type = v; } public int pR() { return type; }
-		public void W(int v) { childCount = v; } public int ChildCount() { return childCount; }
-		public void g(bool v) { deleted = v; } public bool D() { return deleted; }
-		public void J(string v) { crc32 = v; }
-		public void lp(string v) { sha1 = v; }
-		public void lt(string v) { quickXor = v; }
-		public void S(int index) { hashIndex = index; }
-		public string T() { return hashIndex == 0 ? crc32 : hashIndex == 1 ? sha1 : quickXor; }
+		public void SetItemType(int v) { type = v; } public int ItemType() { return type; }
+		public void SetChildCount(int v) { childCount = v; } public int ChildCount() { return childCount; }
+		public void SetDeleted(bool v) { deleted = v; } public bool Deleted() { return deleted; }
+		public void SetCrc32(string v) { crc32 = v; }
+		public void SetSha1(string v) { sha1 = v; }
+		public void SetQuickXor(string v) { quickXor = v; }
+		public void SelectHash(int index) { hashIndex = index; }
+		public string Hash() { return hashIndex == 0 ? crc32 : hashIndex == 1 ? sha1 : quickXor; }
 	}
 }

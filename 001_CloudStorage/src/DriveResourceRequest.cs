@@ -337,13 +337,13 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       {
         int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
-        return GetResourceAt(index).a();
+        return GetResourceAt(index).FileSystemCreated();
       }
     } else if (setting.Is("ResourceClientModifiedTime") && setting.IsGet()) {
       {
         int index = setting.getIndex();
         if (index < 0 || ! (index < GetResourceCount())) throw new ServiceException(605, "Invalid index.");
-        return GetResourceAt(index).q();
+        return GetResourceAt(index).FileSystemModified();
       }
     } else if (setting.Is("SiteId")) {
       if (setting.IsGet()) return this.siteId.GetText();
@@ -466,8 +466,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
     // Only files can be downloaded. pR is the folder flag set by ReadResource, where 0 means the
     // item has a "/file" facet.
-    if (item.pR() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
-    DownloadItem(item.pN());
+    if (item.ItemType() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
+    DownloadItem(item.Size());
   }
 
   public void FetchLatestDelta() {
@@ -485,7 +485,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     this.ReadDrive("/json", drive);
     ClearDrives();
     AddDrive(drive);
-    OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+    OnDriveList(drive.Id(), drive.Name(), drive.Description(), drive.DriveType(), drive.OwnerId(), drive.OwnerName());
   }
 
   public void GetItem() {
@@ -494,7 +494,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
     ClearResources();
     AddResource(item);
-    FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+    FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
   }
 
   public void FetchDelta() {
@@ -625,7 +625,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     UpdateResourceMetadata(item);
     // Folders get a metadata PATCH only. For files, the PATCH response is read back so the upload
     // targets the item as it now is.
-    if (item.pR() != 0) return;
+    if (item.ItemType() != 0) return;
     ResourceItem updated = new ResourceItem();
     ReadResource("/json", updated);
     UploadResource(updated, false);
@@ -634,7 +634,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
   public string UploadFile(string fileName) {
     RequireValue(fileName, "FileName must be specified when calling this method.");
     ResourceItem item = new ResourceItem();
-    item.H(fileName);
+    item.SetName(fileName);
     UploadResource(item, true);
     SetPath("/json/id");
     return base.NodeText();
@@ -867,8 +867,8 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       ResourceItem item = GetResourceAt(i);
       // An id match wins when an id is given. Otherwise the item is matched by path. Within one
       // item, a path match is also accepted when the id differs.
-      if (hasId && Compare(id, item.Z()) == 0) return item;
-      if (Compare(path, item.pj()) == 0) return item;
+      if (hasId && Compare(id, item.Id()) == 0) return item;
+      if (Compare(path, item.Path()) == 0) return item;
     }
 
     return null;
@@ -1018,24 +1018,24 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       path.Format("/json/value/[%d]", i);
       ReadDrive(path.GetText(), drive);
       AddDrive(drive);
-      OnDriveList(drive.l(), drive.W(), drive.b(), drive.K(), drive.U(), drive.p());
+      OnDriveList(drive.Id(), drive.Name(), drive.Description(), drive.DriveType(), drive.OwnerId(), drive.OwnerName());
     }
   }
 
   private void ReadDrive(string path, DriveInfo drive) {
-    if (PathExistsWithSuffix(path, "/quota/deleted")) drive.n(ReadLong());
-    if (PathExistsWithSuffix(path, "/description")) drive.D(base.NodeText());
-    if (PathExistsWithSuffix(path, "/id")) drive.r(base.NodeText());
-    if (PathExistsWithSuffix(path, "/name")) drive.K(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/user/id")) drive.e(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/user/displayName")) drive.W(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/group/id")) drive.e(base.NodeText());
-    if (PathExistsWithSuffix(path, "/owner/group/displayName")) drive.W(base.NodeText());
-    if (PathExistsWithSuffix(path, "/quota/remaining")) drive.J(ReadLong());
-    if (PathExistsWithSuffix(path, "/quota/state")) drive.C(ParseQuotaState(base.NodeText()));
-    if (PathExistsWithSuffix(path, "/quota/total")) drive.I(ReadLong());
-    if (PathExistsWithSuffix(path, "/driveType")) drive.b(ParseDriveType(base.NodeText()));
-    if (PathExistsWithSuffix(path, "/quota/used")) drive.o(ReadLong());
+    if (PathExistsWithSuffix(path, "/quota/deleted")) drive.SetDeleted(ReadLong());
+    if (PathExistsWithSuffix(path, "/description")) drive.SetDescription(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) drive.SetId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) drive.SetName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/id")) drive.SetOwnerId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/user/displayName")) drive.SetOwnerName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/id")) drive.SetOwnerId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/owner/group/displayName")) drive.SetOwnerName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/quota/remaining")) drive.SetRemaining(ReadLong());
+    if (PathExistsWithSuffix(path, "/quota/state")) drive.SetState(ParseQuotaState(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/total")) drive.SetTotal(ReadLong());
+    if (PathExistsWithSuffix(path, "/driveType")) drive.SetDriveType(ParseDriveType(base.NodeText()));
+    if (PathExistsWithSuffix(path, "/quota/used")) drive.SetUsed(ReadLong());
   }
 
   private void ParseResources() {
@@ -1046,49 +1046,49 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       path.Format(listSharedResources ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]", i);
       ReadResource(path.GetText(), item);
       AddResource(item);
-      FireResourceList(item.Z(), item.pv(), item.pj(), item.U(), item.pR(), item.l(), item.pp(), item.pN(), item.F(), item.D());
+      FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
     }
   }
 
   private void ReadResource(string path, ResourceItem item) {
     TextBuffer parentPath = new TextBuffer();
-    if (PathExistsWithSuffix(path, "/folder/childCount")) item.W(ReadInt());
-    if (PathExistsWithSuffix(path, "/fileSystemInfo/createdDateTime")) item.l(base.NodeText());
-    if (PathExistsWithSuffix(path, "/fileSystemInfo/lastModifiedDateTime")) item.p(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/hashes/crc32Hash")) item.J(base.NodeText());
-    if (PathExistsWithSuffix(path, "/createdDateTime")) item.n(base.NodeText());
-    item.g(PathExistsWithSuffix(path, "/deleted"));
-    if (PathExistsWithSuffix(path, "/description")) item.Y(base.NodeText());
-    if (PathExistsWithSuffix(path, "/parentReference/driveId")) item.v(base.NodeText());
-    if (PathExistsWithSuffix(path, "/eTag")) item.M(base.NodeText());
-    if (PathExistsWithSuffix(path, "/id")) item.U(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/mimeType")) item.q(base.NodeText());
-    if (PathExistsWithSuffix(path, "/lastModifiedDateTime")) item.b(base.NodeText());
-    if (PathExistsWithSuffix(path, "/name")) item.H(base.NodeText());
-    if (PathExistsWithSuffix(path, "/parentReference/id")) item.D(base.NodeText());
-    item.ll("");
+    if (PathExistsWithSuffix(path, "/folder/childCount")) item.SetChildCount(ReadInt());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/createdDateTime")) item.SetFileSystemCreated(base.NodeText());
+    if (PathExistsWithSuffix(path, "/fileSystemInfo/lastModifiedDateTime")) item.SetFileSystemModified(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/crc32Hash")) item.SetCrc32(base.NodeText());
+    if (PathExistsWithSuffix(path, "/createdDateTime")) item.SetCreated(base.NodeText());
+    item.SetDeleted(PathExistsWithSuffix(path, "/deleted"));
+    if (PathExistsWithSuffix(path, "/description")) item.SetDescription(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/driveId")) item.SetDriveId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/eTag")) item.SetETag(base.NodeText());
+    if (PathExistsWithSuffix(path, "/id")) item.SetId(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/mimeType")) item.SetMimeType(base.NodeText());
+    if (PathExistsWithSuffix(path, "/lastModifiedDateTime")) item.SetModified(base.NodeText());
+    if (PathExistsWithSuffix(path, "/name")) item.SetName(base.NodeText());
+    if (PathExistsWithSuffix(path, "/parentReference/id")) item.SetParentId(base.NodeText());
+    item.SetPath("");
     if (PathExistsWithSuffix(path, "/parentReference/path")) {
       parentPath.Set(base.NodeText());
       // Keeps only the part after the first ':' of a parentReference path such as
       // "/drive/root:/a/b", giving "/a/b". The item path then becomes "/a/b/name". With no colon,
       // the whole string is kept.
-      item.lW(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
+      item.SetParentPath(parentPath.SubstringFrom(parentPath.IndexOf(':') + 1));
       if (parentPath.Length() > 0) {
-        parentPath.Format("%s/%s", item.pa(), item.pv());
-        item.ll(parentPath.GetText());
+        parentPath.Format("%s/%s", item.ParentPath(), item.Name());
+        item.SetPath(parentPath.GetText());
       }
     }
 
-    if (PathExistsWithSuffix(path, "/file/hashes/quickXorHash")) item.lt(base.NodeText());
-    if (PathExistsWithSuffix(path, "/file/hashes/sha1Hash")) item.lp(base.NodeText());
-    if (PathExistsWithSuffix(path, "/size")) item.lE(ReadLong());
-    item.lJ(PathExistsWithSuffix(path, "/file") ? 0 : 1);
-    if (PathExistsWithSuffix(path, "/webUrl")) item.li(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/quickXorHash")) item.SetQuickXor(base.NodeText());
+    if (PathExistsWithSuffix(path, "/file/hashes/sha1Hash")) item.SetSha1(base.NodeText());
+    if (PathExistsWithSuffix(path, "/size")) item.SetSize(ReadLong());
+    item.SetItemType(PathExistsWithSuffix(path, "/file") ? 0 : 1);
+    if (PathExistsWithSuffix(path, "/webUrl")) item.SetWebUrl(base.NodeText());
     // Tries the item's three hash variants from index 2 down to 0 and keeps the first non-empty
     // one.
     for (int i = 2; i >= 0; i--) {
-      item.S(i);
-      if (GetLength(item.T()) > 0) return;
+      item.SelectHash(i);
+      if (GetLength(item.Hash()) > 0) return;
     }
   }
 
@@ -1124,14 +1124,14 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (! isNew && GetLength(item.F()) > 0) {
+    if (! isNew && GetLength(item.ETag()) > 0) {
       // When replacing an existing item, If-Match with its eTag makes the server refuse the
       // session if the file changed since it was listed.
-      headers.AppendFormat("If-Match: %s\r\n", item.F());
+      headers.AppendFormat("If-Match: %s\r\n", item.ETag());
     }
 
-    if (isNew) BuildSelectedItemUrl("createUploadSession", item.pv(), url);
-    else BuildItemUrl("createUploadSession", "", item.pj(), url);
+    if (isNew) BuildSelectedItemUrl("createUploadSession", item.Name(), url);
+    else BuildItemUrl("createUploadSession", "", item.Path(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.BeginObject();
@@ -1139,7 +1139,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     HeaderWriter.BeginObject();
     HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", isNew ? this.conflictBehavior.GetText() : "replace", 2);
     if (isNew) {
-      HeaderWriter.WriteProperty("name", item.pv(), 2);
+      HeaderWriter.WriteProperty("name", item.Name(), 2);
       if (this.clientCreatedTime.Length() > 0 || this.clientModifiedTime.Length() > 0) {
         HeaderWriter.SetNextName("fileSystemInfo");
         HeaderWriter.BeginObject();
@@ -1183,7 +1183,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     long length = GetUploadSize(uploadBuffer);
     // Folders are never uploaded. An empty replacement for an existing item is skipped, while an
     // empty new file still gets created below.
-    if (item.pR() != 0 || length == 0L && ! isNew) return;
+    if (item.ItemType() != 0 || length == 0L && ! isNew) return;
     if ((length > 0L || CurrentUploadStream != null) && EncryptionEnabled()) {
       MakeTempFile(tempPath);
       ApplyEncryption(tempPath.GetText(), true, uploadBuffer, CurrentUploadStream);
@@ -1203,7 +1203,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       // at least one byte range.
       if (length == 0L) {
         TextBuffer url = new TextBuffer();
-        BuildSelectedItemUrl("content", item.pv(), url);
+        BuildSelectedItemUrl("content", item.Name(), url);
         UpdateConflictBehavior();
         AddParam("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
         SetRequestContentType("application/octet-stream");
@@ -1249,27 +1249,27 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
       headers.Append("\r\n");
     }
 
-    if (GetLength(item.F()) > 0) {
-      headers.AppendFormat("If-Match: %s\r\n", item.F());
+    if (GetLength(item.ETag()) > 0) {
+      headers.AppendFormat("If-Match: %s\r\n", item.ETag());
     }
 
-    BuildItemUrl("", item.Z(), item.pj(), url);
+    BuildItemUrl("", item.Id(), item.Path(), url);
     UpdateConflictBehavior();
     base.ResetHeaderWriter();
     HeaderWriter.BeginObject();
     HeaderWriter.WriteProperty("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-    HeaderWriter.WriteProperty("name", item.pv(), 2);
-    WriteStringField("description", item.U(), 2);
-    parentRef.Set(item.pc());
+    HeaderWriter.WriteProperty("name", item.Name(), 2);
+    WriteStringField("description", item.Description(), 2);
+    parentRef.Set(item.ParentId());
     ResolveRootId(parentRef);
     if (parentRef.Length() > 0) {
       HeaderWriter.SetNextName("parentReference");
       HeaderWriter.BeginObject();
       HeaderWriter.WriteProperty("id", parentRef.GetText(), 2);
       HeaderWriter.EndObject();
-    } else if (GetLength(item.pa()) > 0) {
+    } else if (GetLength(item.ParentPath()) > 0) {
       parentRef.Set("/drive/root:");
-      parentRef.Append(item.pa());
+      parentRef.Append(item.ParentPath());
       HeaderWriter.SetNextName("parentReference");
       HeaderWriter.BeginObject();
       HeaderWriter.WriteProperty("path", parentRef.GetText(), 2);
@@ -1293,11 +1293,11 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     }
 
     if (this.clientCreatedTime.Length() > 0) {
-      item.l(this.clientCreatedTime.GetText());
+      item.SetFileSystemCreated(this.clientCreatedTime.GetText());
     }
 
     if (this.clientModifiedTime.Length() > 0) {
-      item.p(this.clientModifiedTime.GetText());
+      item.SetFileSystemModified(this.clientModifiedTime.GetText());
     }
   }
 
