@@ -42,7 +42,7 @@ namespace CloudStorage
 						{
 							this.owner.II();
 							this.item = new ItemSink();
-							awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+							awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -66,7 +66,7 @@ namespace CloudStorage
 						}
 						// pe() from the looked-up item is handed to cQ. The item must already be
 						// resolved by X here, or the value would be empty.
-						awaiter = this.owner.cQ(this.item.pe()).GetAwaiter();
+						awaiter = this.owner.DownloadContentAsync(this.item.pe()).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 1);
@@ -113,7 +113,7 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.U("latest");
+						this.owner.SetDeltaNextLink("latest");
 						awaiter = this.owner.ju().GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
@@ -250,7 +250,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.item = new ItemSink();
-						awaiter = this.owner.X(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+						awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -384,10 +384,10 @@ namespace CloudStorage
 								// verbatim and both eox and s are set. The scope switch and the
 								// $top option are skipped, because that link already carries its
 								// own query.
-								if (this.owner.A.Length() > 0)
+								if (this.owner.drivesNextLink.Length() > 0)
 								{
 									this.owner.eox = (this.owner.s = true);
-									this.urlBuilder.Set(this.owner.A.GetText());
+									this.urlBuilder.Set(this.owner.drivesNextLink.GetText());
 								}
 								else
 								{
@@ -462,7 +462,7 @@ namespace CloudStorage
 							// dO runs unless iby is set and a continuation link was used. So a
 							// follow-up page with iby set keeps what earlier pages produced, and
 							// any first page starts fresh.
-							if (!this.owner.iby || this.owner.A.Length() == 0)
+							if (!this.owner.iby || this.owner.drivesNextLink.Length() == 0)
 							{
 								this.owner.dO();
 							}
@@ -491,7 +491,7 @@ namespace CloudStorage
 						}
 					}
 					this.hasNextLink = awaiter2.GetResult();
-					this.owner.b(this.hasNextLink ? ((ClientBase)this.owner).GetResponseText() : "");
+					this.owner.SetDrivesNextLink(this.hasNextLink ? ((ClientBase)this.owner).GetResponseText() : "");
 				}
 				catch (Exception exception)
 				{
@@ -526,7 +526,7 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						awaiter = this.owner.a(this.owner.eoe ? 3 : 1, "").GetAwaiter();
+						awaiter = this.owner.a(this.owner.listSharedItems ? 3 : 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -578,7 +578,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.owner.ThrowIfEmpty(this.parentId, "ParentId must be specified when calling this method.", true);
-						awaiter = this.owner.f(this.parentId, "", false).GetAwaiter();
+						awaiter = this.owner.MoveOrCopyAsync(this.parentId, "", false).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -677,7 +677,7 @@ namespace CloudStorage
 										// jy checks that j is set before the flags are raised. A
 										// missing URL fails with this message and leaves eov, eox
 										// and eow as they were.
-										this.owner.CheckNotEmpty(this.owner.j.GetText(), "CopyStatusURL must be set before calling this method.");
+										this.owner.CheckNotEmpty(this.owner.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
 										bool flag;
 										// All three flags are set to true before T runs, so the
 										// request is sent with them in effect. ResumeSession uses
@@ -685,7 +685,7 @@ namespace CloudStorage
 										this.owner.eov = (flag = true);
 										this.owner.eox = flag;
 										this.owner.eow = flag;
-										awaiter = this.owner.SendCommandAsync(this.owner.j.GetText(), 1, "").GetAwaiter();
+										awaiter = this.owner.SendCommandAsync(this.owner.copyStatusUrl.GetText(), 1, "").GetAwaiter();
 										if (!awaiter.IsCompleted)
 										{
 											this.State = (num = 0);
@@ -696,7 +696,7 @@ namespace CloudStorage
 										}
 									}
 									awaiter.GetResult();
-									awaiter2 = this.owner.c("/json/percentageComplete", this.owner.O).GetAwaiter();
+									awaiter2 = this.owner.c("/json/percentageComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 1);
@@ -713,7 +713,7 @@ namespace CloudStorage
 								this.needsPercentFallback = (this.notComplete = !this.percentageCompleteReached);
 								if (this.needsPercentFallback)
 								{
-									awaiter2 = this.owner.c("/json/percentComplete", this.owner.O).GetAwaiter();
+									awaiter2 = this.owner.c("/json/percentComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 2);
@@ -736,9 +736,9 @@ namespace CloudStorage
 							// get a number.
 							if (this.needsPercentFallback)
 							{
-								this.owner.O.Set("0.0");
+								this.owner.copyPercentDone.Set("0.0");
 							}
-							awaiter2 = this.owner.c("/json/status", this.owner.k).GetAwaiter();
+							awaiter2 = this.owner.c("/json/status", this.owner.copyStatus).GetAwaiter();
 							if (!awaiter2.IsCompleted)
 							{
 								this.State = (num = 3);
@@ -753,9 +753,9 @@ namespace CloudStorage
 						// not survive.
 						if (!this.statusCompleted)
 						{
-							this.owner.k.Clear();
+							this.owner.copyStatus.Clear();
 						}
-						awaiter2 = this.owner.c("/json/resourceId", this.owner.eny).GetAwaiter();
+						awaiter2 = this.owner.c("/json/resourceId", this.owner.copiedResourceId).GetAwaiter();
 						if (!awaiter2.IsCompleted)
 						{
 							this.State = (num = 4);
@@ -768,19 +768,19 @@ namespace CloudStorage
 					this.hasResourceId = awaiter2.GetResult();
 					if (!this.hasResourceId)
 					{
-						this.owner.eny.Clear();
+						this.owner.copiedResourceId.Clear();
 					}
 					// A non-empty resource id overrides whatever status the service sent and
 					// forces "completed". A "completed" status, whether sent or forced, then
 					// forces O to "100.0". For example, status "inProgress" with percent "40.0"
 					// and a resourceId yields "completed" and "100.0".
-					if (this.owner.eny.Length() > 0)
+					if (this.owner.copiedResourceId.Length() > 0)
 					{
-						this.owner.k.Set("completed");
+						this.owner.copyStatus.Set("completed");
 					}
-					if (this.owner.k.EqualsIgnoreCase("completed"))
+					if (this.owner.copyStatus.EqualsIgnoreCase("completed"))
 					{
-						this.owner.O.Set("100.0");
+						this.owner.copyPercentDone.Set("100.0");
 					}
 				}
 				catch (Exception exception)
@@ -814,12 +814,12 @@ namespace CloudStorage
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (num != 0)
 					{
-						this.owner.CheckNotEmpty(this.owner.eol.GetText(), "ResumeURL must be set before calling this method.");
+						this.owner.CheckNotEmpty(this.owner.uploadSessionUrl.GetText(), "ResumeURL must be set before calling this method.");
 						bool flag;
 						this.owner.eov = (flag = true);
 						this.owner.eox = flag;
 						this.owner.eow = flag;
-						awaiter = this.owner.SendCommandAsync(this.owner.eol.GetText(), 1, "").GetAwaiter();
+						awaiter = this.owner.SendCommandAsync(this.owner.uploadSessionUrl.GetText(), 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -1131,7 +1131,7 @@ namespace CloudStorage
 							else
 							{
 								this.folder = new ItemSink();
-								awaiter = this.owner.q("/json", this.folder).GetAwaiter();
+								awaiter = this.owner.ReadItemAsync("/json", this.folder).GetAwaiter();
 								if (!awaiter.IsCompleted)
 								{
 									this.State = (num = 1);

@@ -32,20 +32,20 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
         case 0:
           // A "latest" value is sent as the token query parameter and then cleared, so it is sent
           // once.
-          if(enx.IsEqual("latest"))
+          if(deltaNextLink.IsEqual("latest"))
           {
             AddHeader("token", "latest");
-            enx.Clear();
+            deltaNextLink.Clear();
           }
           // A stored next link takes precedence over a stored delta link; only with neither is a
           // fresh delta URL built.
-          if(enx.Length() > 0)
+          if(deltaNextLink.Length() > 0)
           {
-            buffer.Set(enx.GetText());
+            buffer.Set(deltaNextLink.GetText());
           }
-          else if(eog.Length() > 0)
+          else if(deltaLink.Length() > 0)
           {
-            buffer.Set(eog.GetText());
+            buffer.Set(deltaLink.GetText());
           }
           else
           {
@@ -56,9 +56,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 1:
-          if(N.Length() > 0)
+          if(childrenNextLink.Length() > 0)
           {
-            buffer.Set(N.GetText());
+            buffer.Set(childrenNextLink.GetText());
           }
           else
           {
@@ -67,9 +67,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 3:
-          if(N.Length() > 0)
+          if(childrenNextLink.Length() > 0)
           {
-            buffer.Set(N.GetText());
+            buffer.Set(childrenNextLink.GetText());
           }
           else
           {
@@ -83,9 +83,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           break;
         case 2:
-          if(eom.Length() > 0)
+          if(searchNextLink.Length() > 0)
           {
-            buffer.Set(eom.GetText());
+            buffer.Set(searchNextLink.GetText());
           }
           else
           {
@@ -109,7 +109,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       // When iby is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
-      if(((iby && (eoy == chunkSize)) && flagA))
+      if(((iby && (lastListingKind == chunkSize)) && flagA))
       {}
       else
       { ds(); }
@@ -125,30 +125,30 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
-          U((flagB ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaNextLink((flagB ? ((ClientBase)this).GetResponseText() : ""));
 
           flagC = await TrySelectAsync("/json/@odata.deltaLink");
 
-          g((flagC ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaLink((flagC ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 1:
           flagD = await TrySelectAsync("/json/@odata.nextLink");
 
-          cf((flagD ? ((ClientBase)this).GetResponseText() : ""));
+          SetChildrenNextLink((flagD ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
         case 2:
           flagE = await TrySelectAsync("/json/@odata.nextLink");
 
-          cU((flagE ? ((ClientBase)this).GetResponseText() : ""));
+          SetSearchNextLink((flagE ? ((ClientBase)this).GetResponseText() : ""));
 
           break;
       }
 
       // Records the listing kind so that the next call can tell whether it continues the same
       // listing.
-      eoy = chunkSize;
+      lastListingKind = chunkSize;
     }
 
     private async Task ItemListLoader()
@@ -221,8 +221,8 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       {
         item = new ItemSink();
         // When eoe is set, the item data is read from the element's remoteItem object.
-        requestBuilder.Format((eoe ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
-        await q(requestBuilder.GetText(), item);
+        requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
+        await ReadItemAsync(requestBuilder.GetText(), item);
         Gm(item);
         FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());
         item = null;

@@ -325,12 +325,12 @@ namespace CloudStorage {
 					await Owner.JsonBody.WritePropertyAsync("name", Sink.pp(), 2);
 					// The fileSystemInfo block is written only when at least one of the two
 					// timestamps is set.
-					if (Owner.eoo.Length() > 0 || Owner.eop.Length() > 0)
+					if (Owner.fileSystemCreated.Length() > 0 || Owner.fileSystemModified.Length() > 0)
 					{
 						await Owner.JsonBody.WriteNameAsync("fileSystemInfo");
 						await Owner.JsonBody.BeginObjectAsync();
-						await ((ClientBase)Owner).f("createdDateTime", Owner.eoo.GetText(), 2);
-						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.eop.GetText(), 2);
+						await ((ClientBase)Owner).f("createdDateTime", Owner.fileSystemCreated.GetText(), 2);
+						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.fileSystemModified.GetText(), 2);
 						await Owner.JsonBody.EndObjectAsync();
 					}
 				}
@@ -354,7 +354,7 @@ namespace CloudStorage {
 				hasNoUploadUrl = isNotExpired;
 				if (!hasNoUploadUrl)
 				{
-					hasUploadUrl = await Owner.c("/json/uploadUrl", Owner.eol);
+					hasUploadUrl = await Owner.c("/json/uploadUrl", Owner.uploadSessionUrl);
 					hasNoUploadUrl = !hasUploadUrl;
 				}
 				if (hasNoUploadUrl)

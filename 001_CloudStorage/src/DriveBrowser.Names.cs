@@ -8,25 +8,25 @@ namespace CloudStorage {
 		bool IDriveSource.IsTransferring() { return IsTransferring(); }
 
 		// Paging state: continuation links of the delta, children, search and drive listings.
-		private TextBuffer2 enx = new TextBuffer2();
-		private TextBuffer2 eog = new TextBuffer2();
-		private new TextBuffer2 N = new TextBuffer2();
-		private TextBuffer2 eom = new TextBuffer2();
-		private new TextBuffer2 A = new TextBuffer2();
+		private TextBuffer2 deltaNextLink = new TextBuffer2();
+		private TextBuffer2 deltaLink = new TextBuffer2();
+		private new TextBuffer2 childrenNextLink = new TextBuffer2();
+		private TextBuffer2 searchNextLink = new TextBuffer2();
+		private new TextBuffer2 drivesNextLink = new TextBuffer2();
 		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine); pages accumulate with AccumulatePages.</summary>
-		private int eoy = -1;
+		private int lastListingKind = -1;
 		private bool iby { get { return AccumulatePages; } }
 		/// <summary>List the items shared with the user (their remoteItem) rather than a folder's children.</summary>
-		private bool eoe;
+		private bool listSharedItems;
 		// Upload session: its URL (ResumeURL) and the file-system times sent with the item.
-		private TextBuffer2 eol = new TextBuffer2();
-		private TextBuffer2 eoo = new TextBuffer2();
-		private TextBuffer2 eop = new TextBuffer2();
+		private TextBuffer2 uploadSessionUrl = new TextBuffer2();
+		private TextBuffer2 fileSystemCreated = new TextBuffer2();
+		private TextBuffer2 fileSystemModified = new TextBuffer2();
 		// Copy monitor: status URL (CopyStatusURL), percent done, status and the new resource's id.
-		private new TextBuffer2 j = new TextBuffer2();
-		private TextBuffer2 O = new TextBuffer2();
-		private new TextBuffer2 k = new TextBuffer2();
-		private TextBuffer2 eny = new TextBuffer2();
+		private new TextBuffer2 copyStatusUrl = new TextBuffer2();
+		private TextBuffer2 copyPercentDone = new TextBuffer2();
+		private new TextBuffer2 copyStatus = new TextBuffer2();
+		private TextBuffer2 copiedResourceId = new TextBuffer2();
 
 		private TextBuffer2 eob { get { return baseUrlValue; } }
 		private TextBuffer2 eoc { get { return groupIdValue; } }
@@ -49,11 +49,11 @@ namespace CloudStorage {
 		private bool eox { get { return omitApiVersion; } set { omitApiVersion = value; } }
 		private new bool s { get { return skipQueryParams; } set { skipQueryParams = value; } }
 
-		private void U(string value) { enx.Set(value); }
-		private new void g(string value) { eog.Set(value); }
-		private void cf(string value) { N.Set(value); }
-		private void cU(string value) { eom.Set(value); }
-		private void b(string value) { A.Set(value); }
+		private void SetDeltaNextLink(string value) { deltaNextLink.Set(value); }
+		private new void SetDeltaLink(string value) { deltaLink.Set(value); }
+		private void SetChildrenNextLink(string value) { childrenNextLink.Set(value); }
+		private void SetSearchNextLink(string value) { searchNextLink.Set(value); }
+		private void SetDrivesNextLink(string value) { drivesNextLink.Set(value); }
 
 		private string jf() { return GetRemoteId(); }
 		private string jR() { return GetRemotePath(); }
@@ -91,7 +91,7 @@ namespace CloudStorage {
 		protected internal override Task SendFragmentAsync(ByteBuffer2 fragment, long totalLength) { return FragmentUploader(fragment, totalLength); }
 
 		/// <summary>Reads the item at prefix of the response ("/json" or a list element) into item.</summary>
-		private Task q(string prefix, ItemSink item) {
+		private Task ReadItemAsync(string prefix, ItemSink item) {
 			FetchStateMachine machine = new FetchStateMachine();
 			machine.Builder = AsyncTaskMethodBuilder.Create();
 			machine.Owner = this;
@@ -103,7 +103,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Creates the upload session of an item (its URL into eol); isOverwrite: a new item by name.</summary>
-		private Task l(ItemSink item, bool isOverwrite) {
+		private Task CreateUploadSessionAsync(ItemSink item, bool isOverwrite) {
 			UploadSessionCreator machine = new UploadSessionCreator();
 			machine.Builder = AsyncTaskMethodBuilder.Create();
 			machine.Owner = this;
@@ -115,7 +115,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Turns the folder id "root" into the drive root's real id.</summary>
-		private Task cR(TextBuffer2 folderId) {
+		private Task ResolveRootIdAsync(TextBuffer2 folderId) {
 			RootIdReader machine = new RootIdReader();
 			machine.Builder = AsyncTaskMethodBuilder.Create();
 			machine.Owner = this;
@@ -126,16 +126,16 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Reads an item's metadata (GET of the item by id, else by path, else by name under the root) into item.</summary>
-		private async Task X(string id, string path, string name, ItemSink item) {
+		private async Task ReadItemMetadataAsync(string id, string path, string name, ItemSink item) {
 			TextBuffer2 url = new TextBuffer2();
 			BuildItemPath("", id, path, name, "", url);
 			await SendCommandAsync(url.GetText(), 1, "");
-			await q("/json", item);
+			await ReadItemAsync("/json", item);
 		}
 
 		/// <summary>Downloads the selected item's content (GET .../content, which redirects to the file), size bytes,
 		/// from StartByte on, to the download stream or local file.</summary>
-		private async Task cQ(long size) {
+		private async Task DownloadContentAsync(long size) {
 			TextBuffer2 url = new TextBuffer2();
 			TextBuffer2 headers = new TextBuffer2();
 			TextBuffer2 saved = new TextBuffer2();
@@ -162,11 +162,11 @@ namespace CloudStorage {
 
 		/// <summary>Moves the selected item under parentId (PATCH parentReference), or copies it there (POST .../copy;
 		/// the copy runs on the service and its status URL is kept for MonitorCopyStatus), renamed when newName is set.</summary>
-		private async Task f(string parentId, string newName, bool copy) {
+		private async Task MoveOrCopyAsync(string parentId, string newName, bool copy) {
 			TextBuffer2 url = new TextBuffer2();
 			TextBuffer2 id = new TextBuffer2();
 			id.Set(parentId);
-			await cR(id);
+			await ResolveRootIdAsync(id);
 			X(copy ? "copy" : "", "", url);
 			Ij();
 			((ClientBase)this).K();
@@ -180,7 +180,7 @@ namespace CloudStorage {
 			else AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
 			await JsonBody.EndObjectAsync();
 			await SendCommandAsync(url.GetText(), copy ? 2 : 7, JsonBody.ToJson());
-			if (copy) j.Set(GetHeaderValue("Location"));
+			if (copy) copyStatusUrl.Set(GetHeaderValue("Location"));
 		}
 
 		/// <summary>Downloads the file at path (FileDownloader's entry): resolves the item, then streams its content.</summary>

@@ -13,7 +13,7 @@ namespace CloudStorage {
         async Task ContentReader(ItemSink Item, bool IsNewUpload) {
             // Resuming from a nonzero StartByte is only possible when a resume URL is already
             // held; otherwise error 609 is thrown before any I/O.
-            if (AutoCloseFlag && StartByte > 0 && eol.Length() == 0)
+            if (AutoCloseFlag && StartByte > 0 && uploadSessionUrl.Length() == 0)
                 throw new ApiException(609, "ResumeURL must be set before attempting to resume an upload.");
             ValidateLocalFileReadable();
             TextBuffer2 tempFile = new TextBuffer2();
@@ -56,7 +56,7 @@ namespace CloudStorage {
                         }
                     }
                     else if (!AutoCloseFlag || StartByte <= 0) {
-                        await l(Item, IsNewUpload);
+                        await CreateUploadSessionAsync(Item, IsNewUpload);
                         LX("application/octet-stream");
                         if (AutoCloseFlag) {
                             iS(0);
@@ -106,7 +106,7 @@ namespace CloudStorage {
             await JsonBody.WritePropertyAsync("name", Item.pp(), 2);
             await ((ClientBase)this).f("description", Item.I(), 2);
             pathBuffer.Set(Item.pC());
-            await cR(pathBuffer);
+            await ResolveRootIdAsync(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
             // "/drive/root:" path reference.
             if (pathBuffer.Length() > 0) {
@@ -127,12 +127,12 @@ namespace CloudStorage {
 
             }
             // fileSystemInfo is written only when a created or modified timestamp was supplied.
-            if (eoo.Length() > 0 || eop.Length() > 0) {
+            if (fileSystemCreated.Length() > 0 || fileSystemModified.Length() > 0) {
                 await JsonBody.WriteNameAsync("fileSystemInfo");
                 await JsonBody.BeginObjectAsync();
 
-                await ((ClientBase)this).f("createdDateTime", eoo.GetText(), 2);
-                await ((ClientBase)this).f("lastModifiedDateTime", eop.GetText(), 2);
+                await ((ClientBase)this).f("createdDateTime", fileSystemCreated.GetText(), 2);
+                await ((ClientBase)this).f("lastModifiedDateTime", fileSystemModified.GetText(), 2);
                 await JsonBody.EndObjectAsync();
 
             }
@@ -146,10 +146,10 @@ namespace CloudStorage {
                 SetOtherHeaders(nameBuffer.GetText());
             }
             // The item's timestamps are updated only after the request succeeds.
-            if (eoo.Length() > 0)
-                Item.b(eoo.GetText());
-            if (eop.Length() > 0)
-                Item.T(eop.GetText());
+            if (fileSystemCreated.Length() > 0)
+                Item.b(fileSystemCreated.GetText());
+            if (fileSystemModified.Length() > 0)
+                Item.T(fileSystemModified.GetText());
         }
 
         async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {
@@ -162,9 +162,9 @@ namespace CloudStorage {
                     BeginNestedProgress(ChunkStart);
                     eow = eox = eov = true;
                     if (isFinal)
-                        await SendChunkAsync(eol.GetText(), 5, eok.GetBytes(), eok.GetLength(), true);
+                        await SendChunkAsync(uploadSessionUrl.GetText(), 5, eok.GetBytes(), eok.GetLength(), true);
                     else
-                        await SendCommandAsync(eol.GetText(), 5, "");
+                        await SendCommandAsync(uploadSessionUrl.GetText(), 5, "");
                 }
                 finally {
                     EndProgress();
@@ -175,7 +175,7 @@ namespace CloudStorage {
         async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
             eow = eox = eov = true;
             q(StartByte, StartByte + Chunk.GetLength() - 1, TargetOffset);
-            await SendChunkAsync(eol.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
+            await SendChunkAsync(uploadSessionUrl.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
             // StartByte advances only after the chunk has been sent, so a failed send leaves the
             // resume point unchanged.
             StartByte = TargetOffset;
