@@ -42,7 +42,7 @@ namespace CloudStorage
 						{
 							this.owner.II();
 							this.item = new ItemSink();
-							awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+							awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.itemName.GetText(), this.item).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 0);
@@ -250,7 +250,7 @@ namespace CloudStorage
 					{
 						this.owner.II();
 						this.item = new ItemSink();
-						awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.eoh.GetText(), this.item).GetAwaiter();
+						awaiter = this.owner.ReadItemMetadataAsync(this.owner.jf(), this.owner.jR(), this.owner.itemName.GetText(), this.item).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 0);
@@ -386,12 +386,12 @@ namespace CloudStorage
 								// own query.
 								if (this.owner.drivesNextLink.Length() > 0)
 								{
-									this.owner.eox = (this.owner.s = true);
+									this.owner.completeUrl = (this.owner.skipQuery = true);
 									this.urlBuilder.Set(this.owner.drivesNextLink.GetText());
 								}
 								else
 								{
-									this.driveScope = this.owner.eod;
+									this.driveScope = this.owner.drivesScope;
 									// Scope 1 lists a group's drives, scope 2 a site's drives, and
 									// any other value a user's drives. Each scope falls back to
 									// the caller's default path when its id is empty: "/drives",
@@ -399,13 +399,13 @@ namespace CloudStorage
 									switch (this.driveScope)
 									{
 									case 1:
-										if (this.owner.eoc.Length() > 0)
+										if (this.owner.groupId.Length() > 0)
 										{
 											this.urlBuilder.Set("/groups/");
 											// The group id goes in through eO, while the fixed
 											// text goes in through S and v. For example, id "g1"
 											// gives "/groups/" + eO("g1") + "/drives".
-											this.urlBuilder.AppendUrlEncoded(this.owner.eoc.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.groupId.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -414,10 +414,10 @@ namespace CloudStorage
 										}
 										break;
 									case 2:
-										if (this.owner.eon.Length() > 0)
+										if (this.owner.siteId.Length() > 0)
 										{
 											this.urlBuilder.Set("/sites/");
-											this.urlBuilder.AppendUrlEncoded(this.owner.eon.GetText());
+											this.urlBuilder.AppendUrlEncoded(this.owner.siteId.GetText());
 											this.urlBuilder.Append("/drives");
 										}
 										else
@@ -426,13 +426,13 @@ namespace CloudStorage
 										}
 										break;
 									default:
-										if (this.owner.eor.Length() > 0)
+										if (this.owner.userId.Length() > 0)
 										{
 											// The user id fills the %s placeholder, for example
 											// "u1" gives "/users/u1/drives".
 											this.urlBuilder.Format("/users/%s/drives", new object[]
 											{
-												this.owner.eor.GetText()
+												this.owner.userId.GetText()
 											});
 										}
 										else
@@ -443,9 +443,9 @@ namespace CloudStorage
 									}
 									// $top is added only for a positive eof. Zero or a negative
 									// value leaves the page size to the service.
-									if (this.owner.eof > 0)
+									if (this.owner.maxResults > 0)
 									{
-										this.owner.AddHeaderInt("$top", this.owner.eof);
+										this.owner.AddHeaderInt("$top", this.owner.maxResults);
 									}
 								}
 								awaiter = this.owner.SendCommandAsync(this.urlBuilder.GetText(), 1, "").GetAwaiter();
@@ -462,7 +462,7 @@ namespace CloudStorage
 							// dO runs unless iby is set and a continuation link was used. So a
 							// follow-up page with iby set keeps what earlier pages produced, and
 							// any first page starts fresh.
-							if (!this.owner.iby || this.owner.drivesNextLink.Length() == 0)
+							if (!this.owner.accumulateResults || this.owner.drivesNextLink.Length() == 0)
 							{
 								this.owner.dO();
 							}
@@ -682,9 +682,9 @@ namespace CloudStorage
 										// All three flags are set to true before T runs, so the
 										// request is sent with them in effect. ResumeSession uses
 										// the same pattern.
-										this.owner.eov = (flag = true);
-										this.owner.eox = flag;
-										this.owner.eow = flag;
+										this.owner.decodeQuery = (flag = true);
+										this.owner.completeUrl = flag;
+										this.owner.preAuthenticatedUrl = flag;
 										awaiter = this.owner.SendCommandAsync(this.owner.copyStatusUrl.GetText(), 1, "").GetAwaiter();
 										if (!awaiter.IsCompleted)
 										{
@@ -816,9 +816,9 @@ namespace CloudStorage
 					{
 						this.owner.CheckNotEmpty(this.owner.uploadSessionUrl.GetText(), "ResumeURL must be set before calling this method.");
 						bool flag;
-						this.owner.eov = (flag = true);
-						this.owner.eox = flag;
-						this.owner.eow = flag;
+						this.owner.decodeQuery = (flag = true);
+						this.owner.completeUrl = flag;
+						this.owner.preAuthenticatedUrl = flag;
 						awaiter = this.owner.SendCommandAsync(this.owner.uploadSessionUrl.GetText(), 1, "").GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
@@ -970,10 +970,10 @@ namespace CloudStorage
 								// A path that starts with the eob prefix is taken as a full URL.
 								// It is used unchanged and sets eox and eov. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
-								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.eob.Length() && ((CharsetHolder)this.owner).W(this.owner.eob.GetText(), this.requestPath, this.owner.eob.Length()) == 0)
+								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.baseUrl.Length() && ((CharsetHolder)this.owner).W(this.owner.baseUrl.GetText(), this.requestPath, this.owner.baseUrl.Length()) == 0)
 								{
 									this.urlBuilder.Set(this.requestPath);
-									this.owner.eox = (this.owner.eov = true);
+									this.owner.completeUrl = (this.owner.decodeQuery = true);
 								}
 								else
 								{
@@ -1000,7 +1000,7 @@ namespace CloudStorage
 								}
 							}
 							awaiter.GetResult();
-							awaiter = this.owner.StartUploadAsync(this.owner.eok, false).GetAwaiter();
+							awaiter = this.owner.StartUploadAsync(this.owner.chunk, false).GetAwaiter();
 							if (!awaiter.IsCompleted)
 							{
 								this.State = (num = 1);
@@ -1082,7 +1082,7 @@ namespace CloudStorage
 							this.owner.II();
 							// c returns null when nothing matches. The item is then reported with
 							// error 604 instead of being dereferenced.
-							this.item = this.owner.c(this.owner.eoi.GetText(), this.owner.E.GetText());
+							this.item = this.owner.c(this.owner.remoteId.GetText(), this.owner.remotePath.GetText());
 							if (this.item == null)
 							{
 								this.errorBuilder = new TextBuffer2();
@@ -1094,7 +1094,7 @@ namespace CloudStorage
 								this.errorBuilder.Append("s collection property");
 								this.errorBuilder.AppendFormat(" with the specified resource %s.", new object[]
 								{
-									(this.owner.eoi.Length() > 0) ? "id" : "path"
+									(this.owner.remoteId.Length() > 0) ? "id" : "path"
 								});
 								throw new ApiException(604, this.errorBuilder.GetText());
 							}

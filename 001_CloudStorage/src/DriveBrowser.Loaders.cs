@@ -73,9 +73,9 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           }
           else
           {
-            if(eor.Length() > 0)
+            if(userId.Length() > 0)
             {
-              buffer.Format("/users/%s/drive/sharedWithMe", ((object)eor.GetText()));
+              buffer.Format("/users/%s/drive/sharedWithMe", ((object)userId.GetText()));
             }
             else
             { buffer.Set("/me/drive/sharedWithMe"); }
@@ -100,16 +100,16 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       // $top is added only to a freshly built request, because a reused continuation link is sent
       // as it is.
-      if(!flagA && (eof > 0))
-      { AddHeaderInt("$top", eof); }
+      if(!flagA && (maxResults > 0))
+      { AddHeaderInt("$top", maxResults); }
 
-      eox = s = flagA;
+      completeUrl = skipQuery = flagA;
 
       await SendCommandAsync(buffer.GetText(), 1, "");
 
       // When iby is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
-      if(((iby && (lastListingKind == chunkSize)) && flagA))
+      if(((accumulateResults && (lastListingKind == chunkSize)) && flagA))
       {}
       else
       { ds(); }

@@ -349,7 +349,7 @@ namespace CloudStorage {
 				}
 				// A session counts as valid only when both expirationDateTime and uploadUrl are
 				// present; if either is missing, an ApiException with code 600 is raised.
-				hasExpiration = await Owner.c("/json/expirationDateTime", Owner.eoq);
+				hasExpiration = await Owner.c("/json/expirationDateTime", Owner.expiration);
 				isNotExpired = !hasExpiration;
 				hasNoUploadUrl = isNotExpired;
 				if (!hasNoUploadUrl)

@@ -15,7 +15,7 @@ namespace CloudStorage {
 		private new TextBuffer2 drivesNextLink = new TextBuffer2();
 		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine); pages accumulate with AccumulatePages.</summary>
 		private int lastListingKind = -1;
-		private bool iby { get { return AccumulatePages; } }
+		private bool accumulateResults { get { return AccumulatePages; } }
 		/// <summary>List the items shared with the user (their remoteItem) rather than a folder's children.</summary>
 		private bool listSharedItems;
 		// Upload session: its URL (ResumeURL) and the file-system times sent with the item.
@@ -28,26 +28,26 @@ namespace CloudStorage {
 		private new TextBuffer2 copyStatus = new TextBuffer2();
 		private TextBuffer2 copiedResourceId = new TextBuffer2();
 
-		private TextBuffer2 eob { get { return baseUrlValue; } }
-		private TextBuffer2 eoc { get { return groupIdValue; } }
-		private TextBuffer2 eon { get { return siteIdValue; } }
-		private TextBuffer2 eor { get { return userIdValue; } }
-		private TextBuffer2 eoh { get { return itemNameValue; } }
-		private TextBuffer2 eoi { get { return remoteIdValue; } }
-		private new TextBuffer2 E { get { return remotePathValue; } }
-		private TextBuffer2 eoq { get { return expirationValue; } }
-		private TextBuffer2 enw { get { return accessTokenValue; } }
-		private ByteBuffer2 eok { get { return chunkBuffer; } }
-		private OAuthAuthorizer eou { get { return authClient; } }
-		private int eod { get { return listDrivesScope; } }
-		private int eof { get { return maxResultsValue; } }
+		private TextBuffer2 baseUrl { get { return baseUrlValue; } }
+		private TextBuffer2 groupId { get { return groupIdValue; } }
+		private TextBuffer2 siteId { get { return siteIdValue; } }
+		private TextBuffer2 userId { get { return userIdValue; } }
+		private TextBuffer2 itemName { get { return itemNameValue; } }
+		private TextBuffer2 remoteId { get { return remoteIdValue; } }
+		private new TextBuffer2 remotePath { get { return remotePathValue; } }
+		private TextBuffer2 expiration { get { return expirationValue; } }
+		private TextBuffer2 accessTokenSetting { get { return accessTokenValue; } }
+		private ByteBuffer2 chunk { get { return chunkBuffer; } }
+		private OAuthAuthorizer authorizer { get { return authClient; } }
+		private int drivesScope { get { return listDrivesScope; } }
+		private int maxResults { get { return maxResultsValue; } }
 		/// <summary>Query values of a full URL given by the caller are decoded before they are written back.</summary>
-		private bool eov { get { return decodeQueryValues; } set { decodeQueryValues = value; } }
+		private bool decodeQuery { get { return decodeQueryValues; } set { decodeQueryValues = value; } }
 		/// <summary>The request goes to a pre-authenticated URL: no Authorization header.</summary>
-		private bool eow { get { return resetRequested; } set { resetRequested = value; } }
+		private bool preAuthenticatedUrl { get { return skipAuthorization; } set { skipAuthorization = value; } }
 		/// <summary>The URL is complete: no base URL and API version in front of it.</summary>
-		private bool eox { get { return omitApiVersion; } set { omitApiVersion = value; } }
-		private new bool s { get { return skipQueryParams; } set { skipQueryParams = value; } }
+		private bool completeUrl { get { return omitApiVersion; } set { omitApiVersion = value; } }
+		private new bool skipQuery { get { return skipQueryParams; } set { skipQueryParams = value; } }
 
 		private void SetDeltaNextLink(string value) { deltaNextLink.Set(value); }
 		private new void SetDeltaLink(string value) { deltaLink.Set(value); }

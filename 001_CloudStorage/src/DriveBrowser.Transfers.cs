@@ -18,7 +18,7 @@ namespace CloudStorage {
             ValidateLocalFileReadable();
             TextBuffer2 tempFile = new TextBuffer2();
             bool hasUploaded = false;
-            long byteCount = GetUploadSize(eok);
+            long byteCount = GetUploadSize(chunk);
             // Nothing is sent when pf() is nonzero, or when the content is empty and this is not a
             // new upload.
             if (Item.pf() == 0 && (byteCount != 0 || IsNewUpload)) {
@@ -26,7 +26,7 @@ namespace CloudStorage {
                 // re-read from that file rather than taken from the source.
                 if ((byteCount > 0 || UploadStream != null) && IsEncryptionConfigured()) {
                     GenerateTempPath(tempFile);
-                    await ProcessFileAsync(tempFile.GetText(), true, eok, UploadStream);
+                    await ProcessFileAsync(tempFile.GetText(), true, chunk, UploadStream);
                     hasUploaded = true;
                     byteCount = GetFileSize(tempFile.GetText());
                 }
@@ -60,7 +60,7 @@ namespace CloudStorage {
                         LX("application/octet-stream");
                         if (AutoCloseFlag) {
                             iS(0);
-                            await TransferFileAsync(byteCount, eok, tempFile.GetText());
+                            await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                         }
                         else
                             await U(byteCount, tempFile.GetText());
@@ -68,7 +68,7 @@ namespace CloudStorage {
                     else {
                         LX("application/octet-stream");
                         iS(0);
-                        await TransferFileAsync(byteCount, eok, tempFile.GetText());
+                        await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                     }
                 }
                 finally {
@@ -157,12 +157,12 @@ namespace CloudStorage {
             bool isFinal = await CanSkipUploadAsync(SessionUrl);
             // The range request is skipped only when CanSkipUploadAsync returns true and eok holds
             // no bytes.
-            if (!isFinal || eok.GetLength() != 0) {
+            if (!isFinal || chunk.GetLength() != 0) {
                 try {
                     BeginNestedProgress(ChunkStart);
-                    eow = eox = eov = true;
+                    preAuthenticatedUrl = completeUrl = decodeQuery = true;
                     if (isFinal)
-                        await SendChunkAsync(uploadSessionUrl.GetText(), 5, eok.GetBytes(), eok.GetLength(), true);
+                        await SendChunkAsync(uploadSessionUrl.GetText(), 5, chunk.GetBytes(), chunk.GetLength(), true);
                     else
                         await SendCommandAsync(uploadSessionUrl.GetText(), 5, "");
                 }
@@ -173,7 +173,7 @@ namespace CloudStorage {
         }
 
         async Task FragmentUploader(ByteBuffer2 Chunk, long TargetOffset) {
-            eow = eox = eov = true;
+            preAuthenticatedUrl = completeUrl = decodeQuery = true;
             q(StartByte, StartByte + Chunk.GetLength() - 1, TargetOffset);
             await SendChunkAsync(uploadSessionUrl.GetText(), 5, Chunk.GetBytes(), Chunk.GetLength(), true);
             // StartByte advances only after the chunk has been sent, so a failed send leaves the
@@ -189,15 +189,15 @@ namespace CloudStorage {
             // A negative Length means the whole Data array is sent.
             if (Length < 0)
                 Length = Data.Length;
-            if (eou.x() && !eow && enw.Length() == 0) {
-                if (eou.I())
-                    await eou.v(false);
-                ce(eou.M());
+            if (authorizer.x() && !preAuthenticatedUrl && accessTokenSetting.Length() == 0) {
+                if (authorizer.I())
+                    await authorizer.v(false);
+                ce(authorizer.M());
             }
             TextBuffer2 headerBuffer = new TextBuffer2();
             TextBuffer2 extraBuffer = new TextBuffer2();
             try {
-                if (eow) {
+                if (preAuthenticatedUrl) {
                     extraBuffer.Set(GetAuthorization());
                     ce("");
                 }

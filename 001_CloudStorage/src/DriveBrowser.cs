@@ -7,7 +7,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private bool renameOnConflict;
   private OAuthAuthorizer authClient;
   private bool decodeQueryValues;
-  private bool resetRequested;
+  private bool skipAuthorization;
   private bool omitApiVersion;
   private bool skipQueryParams;
   private int lastStatusCode;
@@ -56,7 +56,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   private void ResetDefaults()
   {
       decodeQueryValues = false;
-      resetRequested = false;
+      skipAuthorization = false;
       omitApiVersion = false;
       skipQueryParams = false;
       // -1 marks that no request has completed yet.
@@ -695,7 +695,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   {
       skipQueryParams = false;
       omitApiVersion = false;
-      resetRequested = false;
+      skipAuthorization = false;
       decodeQueryValues = false;
       base.ResetRequestState();
   }
