@@ -239,10 +239,10 @@ namespace CloudStorage {
             TextBuffer2 query;
             query = new TextBuffer2();
             int queryIndex;
-            int index = icp.Count - 1;
+            int index = queryParams.Count - 1;
             QueryParam param;
             while (!(index < 0)) {
-                param = (QueryParam)icp[index];
+                param = (QueryParam)queryParams[index];
                 if (CompareNames(param.GetName(), "q") == 0) {
                     if (query.Length() > 0) {
                         query.Append(" and ");
@@ -250,13 +250,13 @@ namespace CloudStorage {
                     query.Append('(');
                     query.Append(param.GetValue());
                     query.Append(')');
-                    icp.RemoveAt(index);
+                    queryParams.RemoveAt(index);
                 }
                 index--;
             }
             queryIndex = -1;
             if (query.Length() > 0) {
-                queryIndex = icp.Count;
+                queryIndex = queryParams.Count;
                 SetQueryParameter("q", query.GetText());
             }
             int extraIndex = 0;
@@ -265,7 +265,7 @@ namespace CloudStorage {
                 bool isQuery = CompareNames(extra.GetName(), "q") == 0;
                 if (isQuery && !(queryIndex < 0)) {
                     if (this.GetLength(extra.GetValue()) > 0) {
-                        QueryParam existing = (QueryParam)icp[queryIndex];
+                        QueryParam existing = (QueryParam)queryParams[queryIndex];
                         TextBuffer2 combined;
                         combined = new TextBuffer2();
                         combined.Append('(');
@@ -277,7 +277,7 @@ namespace CloudStorage {
                     }
                 } else {
                     if (isQuery) {
-                        queryIndex = icp.Count;
+                        queryIndex = queryParams.Count;
                     }
                     SetQueryParameter(extra.GetName(), extra.GetValue());
                 }
@@ -321,8 +321,8 @@ namespace CloudStorage {
                 }
             }
             int paramIndex = 0;
-            while (paramIndex < icp.Count) {
-                QueryParam param = (QueryParam)icp[paramIndex];
+            while (paramIndex < queryParams.Count) {
+                QueryParam param = (QueryParam)queryParams[paramIndex];
                 url.Append(paramIndex > 0 ? '&' : '?');
                 url.AppendUrlEncoded(param.GetName());
                 url.Append('=');
@@ -489,8 +489,8 @@ namespace CloudStorage {
                 }
                 if (request.Matches("IconLink") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
-                    result = ((UploadRequest)client.ecu[index]).GetBody();
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.resources[index]).GetBody();
                     return true;
                 }
                 if (request.Matches("IncludeFolderProperties")) {
@@ -523,16 +523,16 @@ namespace CloudStorage {
                 }
                 if (request.Matches("NormalizedFileName") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
                     TextBuffer2 name = new TextBuffer2();
-                    client.MergePermissionEntry((UploadRequest)client.ecu[index], name);
+                    client.MergePermissionEntry((UploadRequest)client.resources[index], name);
                     result = name.GetText();
                     return true;
                 }
                 if (request.Matches("ResourceKey") && request.IsQuery()) {
                     int index = request.GetIndex();
-                    if (index < 0 || !(index < client.ecu.Count)) throw new ApiException(605, "Invalid index.");
-                    result = ((UploadRequest)client.ecu[index]).GetTag();
+                    if (index < 0 || !(index < client.resources.Count)) throw new ApiException(605, "Invalid index.");
+                    result = ((UploadRequest)client.resources[index]).GetTag();
                     return true;
                 }
                 if (request.Matches("SearchIncomplete") && request.IsQuery()) {

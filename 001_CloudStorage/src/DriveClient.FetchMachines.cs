@@ -164,7 +164,7 @@ namespace CloudStorage{
 						awaiter.GetResult();
 						// The record is stored before the event fires, so handlers already find it
 						// in the list.
-						Owner.ecu.Add(Record);
+						Owner.resources.Add(Record);
 						Owner.FireResourceList(Record.GetToken(), Record.W(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.a(), Record.GetPosition(), Record.IsDone());
 						// Drops the reference so a finished item is not held until the next one
 						// arrives.
@@ -347,7 +347,7 @@ namespace CloudStorage{
 						}
 						else
 						{
-							Owner.ecu.Add(Record);
+							Owner.resources.Add(Record);
 						}
 						Owner.FireResourceList(Record.GetToken(), Record.W(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.a(), Record.GetPosition(), Record.IsDone());
 						Record = null;

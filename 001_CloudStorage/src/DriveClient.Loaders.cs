@@ -10,7 +10,7 @@ namespace CloudStorage
 		{
 			// With no stored page token from either source, one is obtained first so the changes
 			// request always carries a pageToken.
-			if ((ecx.Length() == 0) && (edj.Length() == 0))
+			if ((changesToken.Length() == 0) && (startToken.Length() == 0))
 			{
 				await ja();
 			}
@@ -20,25 +20,25 @@ namespace CloudStorage
 			}
 
 			// The token checked first wins; the second is used only when the first is empty.
-			SetQueryParameter("pageToken", (ecx.Length() > 0) ? ecx.GetText() : edj.GetText());
+			SetQueryParameter("pageToken", (changesToken.Length() > 0) ? changesToken.GetText() : startToken.GetText());
 			SetQueryParameter("supportsAllDrives", "true");
-			if (edd)
+			if (inSharedDrive)
 			{
 				// Items from shared drives are requested only when edd is set, and the call is
 				// then scoped to one drive id.
 				SetQueryParameter("includeItemsFromAllDrives", "true");
-				jM("driveId", w.GetText());
+				jM("driveId", sharedDriveId.GetText());
 			}
 			// pageSize is sent only when edh is not -1, so -1 leaves the page size to the service.
-			r((edh != -1), "pageSize", edh);
+			r((pageSize != -1), "pageSize", pageSize);
 
 			await SendRequest(changesServiceURL, 1, "");
 
 			// The stored list is kept only when iby is set and a token from ecx exists, so pages
 			// can accumulate; otherwise each call starts from an empty list.
-			if ((!iby) || (ecx.Length() == 0))
+			if ((!iby) || (changesToken.Length() == 0))
 			{
-				ecr.Clear();
+				changes.Clear();
 			}
 			await jw();
 
@@ -62,38 +62,38 @@ namespace CloudStorage
 			await SendRequest("/drive/v3/about", 1, "");
 			// Each value below is set only if present in the response, so missing properties keep
 			// whatever this call leaves.
-			ecq.K();
+			about.K();
 			if (await TrySelectAsync("/json/canCreateDrives"))
 			{
-				ecq.p(v());
+				about.p(v());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usageInDrive"))
 			{
-				ecq.v(GetResponseLong());
+				about.v(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/user/emailAddress"))
 			{
-				ecq.a(GetResponseText());
+				about.a(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/user/displayName"))
 			{
-				ecq.q(GetResponseText());
+				about.q(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/user/permissionId"))
 			{
-				ecq.l(GetResponseText());
+				about.l(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/storageQuota/limit"))
 			{
-				ecq.D(GetResponseLong());
+				about.D(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usage"))
 			{
-				ecq.U(GetResponseLong());
+				about.U(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usageInDriveTrash"))
 			{
-				ecq.o(GetResponseLong());
+				about.o(GetResponseLong());
 			}
 		}
 
@@ -113,13 +113,13 @@ namespace CloudStorage
 				{
 					UploadRequest currentFile = new UploadRequest();
 					TextBuffer2 fieldsBuilder = new TextBuffer2();
-					if (edt.EqualsIgnoreCase("default"))
+					if (fieldsMode.EqualsIgnoreCase("default"))
 					{
 						fieldsBuilder.Set(useMinimalFields ? "id,mimeType,modifiedTime,originalFilename,md5Checksum,size" : "copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink");
 					}
 					else
 					{
-						fieldsBuilder.Set(edt.GetText());
+						fieldsBuilder.Set(fieldsMode.GetText());
 					}
 					await FetchFileMetadata(folderIdList.Get(folderIndex), fieldsBuilder.GetText(), currentFile);
 					files.Add(currentFile);
@@ -127,18 +127,18 @@ namespace CloudStorage
 
 				if (useMinimalFields)
 				{
-					ecu.Clear();
+					resources.Clear();
 					p("");
 				}
 				else
 				{
-					ecu.Clear();
+					resources.Clear();
 					Z("");
 				}
 				for (int i = 0; i < files.Count; i++)
 				{
 					UploadRequest resultFile = (UploadRequest)files[i];
-					ecu.Add(resultFile);
+					resources.Add(resultFile);
 					FireResourceList(resultFile.GetToken(), resultFile.W(), resultFile.GetHeader(), resultFile.GetMethod(), resultFile.GetRetryCount(), resultFile.GetExtra(), resultFile.GetUrl(), resultFile.a(), resultFile.GetPosition(), resultFile.IsDone());
 				}
 			}
@@ -157,14 +157,14 @@ namespace CloudStorage
 			requestUrl.Append('/');
 			requestUrl.AppendUrlEncoded(driveId);
 			mE("capabilities,createdTime,hidden,id,name,restrictions");
-			v(eds, "useDomainAdminAccess", "true");
+			v(domainAdminAccess, "useDomainAdminAccess", "true");
 
 			await SendRequest(requestUrl.GetText(), 1, "");
 			await oS("/json", sharedDrive);
 
-			ecv.Clear();
+			sharedDrives.Clear();
 			mf("");
-			ecv.Add(sharedDrive);
+			sharedDrives.Add(sharedDrive);
 			FireSharedDriveList(sharedDrive.GetSubject(), sharedDrive.GetSummary(), sharedDrive.GetTitle(), sharedDrive.IsValid(), sharedDrive.GetIndex(), sharedDrive.GetTotal());
 		}
 
@@ -181,14 +181,14 @@ namespace CloudStorage
 			requestUrl.AppendUrlEncoded(permissionId);
 			SetQueryParameter("supportsAllDrives", "true");
 			mE("allowFileDiscovery,domain,emailAddress,id,role,type");
-			v(eds, "useDomainAdminAccess", "true");
+			v(domainAdminAccess, "useDomainAdminAccess", "true");
 
 			await SendRequest(requestUrl.GetText(), 1, "");
 			await p("/json", permission);
 
-			ecs.Clear();
+			permissionList.Clear();
 			b("");
-			ecs.Add(permission);
+			permissionList.Add(permission);
 			FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
 		}
 
@@ -199,14 +199,14 @@ namespace CloudStorage
 
 			try
 			{
-				icq = true;
+				keepRequestState = true;
 				eh();
 				await FetchFileMetadata(resourceId, "parents", parentsResource);
 				await mj(parentsResource.GetNote());
 			}
 			finally
 			{
-				icq = false;
+				keepRequestState = false;
 			}
 		}
 
@@ -232,7 +232,7 @@ namespace CloudStorage
 				A.Append(Q.Get(G));
 				A.Append("' in parents");
 			}
-			U(icp, "q", A.GetText(), true);
+			U(queryParams, "q", A.GetText(), true);
 
 			await mC(true);
 		}
@@ -242,7 +242,7 @@ namespace CloudStorage
 			TextBuffer2 path;
 			int savedChunkSize;
 
-			RequireName(edo.GetText(), "ResumeURL must be set before calling this method.");
+			RequireName(resumeUrl.GetText(), "ResumeURL must be set before calling this method.");
 
 			// The chunk size and request path are saved because the status probe overwrites both;
 			// the finally block restores them.
@@ -259,8 +259,8 @@ namespace CloudStorage
 			{
 				try
 				{
-					eea = true;
-					await SendRequest(edo.GetText(), 5, "");
+					checkingUploadStatus = true;
+					await SendRequest(resumeUrl.GetText(), 5, "");
 				}
 				catch (ApiException)
 				{
@@ -276,7 +276,7 @@ namespace CloudStorage
 			{
 				iS(savedChunkSize);
 				base.SetOtherHeaders(path.GetText());
-				eea = false;
+				checkingUploadStatus = false;
 			}
 		}
 
@@ -291,7 +291,7 @@ namespace CloudStorage
 			changesServiceURL.Append("/startPageToken");
 
 			SetQueryParameter("supportsAllDrives", "true");
-			jM("driveId", w.GetText());
+			jM("driveId", sharedDriveId.GetText());
 
 			await SendRequest(changesServiceURL.GetText(), 1, "");
 

@@ -252,7 +252,7 @@ namespace CloudStorage {
 			private async Task RunAsync() {
 				DriveClient c = v;
 				c.RequireResourceId(l, "Must specify a shared drive Id when calling this method.", true);
-				c.v(c.eds, "useDomainAdminAccess", "true");
+				c.v(c.domainAdminAccess, "useDomainAdminAccess", "true");
 				await c.SendCommandAsync("/drive/v3/drives/" + Uri.EscapeDataString(l), 6, "");
 			}
 
@@ -1258,7 +1258,7 @@ namespace CloudStorage {
 				c.WritePermissionTypeName(Source.GetHeight(), type);
 				c.K();
 				c.SetQueryParameter("supportsAllDrives", "true");
-				c.v(c.eds, "useDomainAdminAccess", "true");
+				c.v(c.domainAdminAccess, "useDomainAdminAccess", "true");
 				switch (Source.GetLevel()) {
 					case 1:
 						c.RequestJson.StartObject(null);
@@ -1574,9 +1574,9 @@ namespace CloudStorage {
 				// order and fields come from the settings; the files are read by FileListFetcher.
 				DriveClient c = client;
 				if (!isNextPage) {
-					if (c.searchQuery.Length() > 0) c.U(c.icp, "q", c.searchQuery.GetText(), true);
-					if (!c.includeTrashed) c.U(c.icp, "q", "trashed = false", true);
-					if (c.isFolderOnly) c.U(c.icp, "q", "mimeType = 'application/vnd.google-apps.folder'", true);
+					if (c.searchQuery.Length() > 0) c.U(c.queryParams, "q", c.searchQuery.GetText(), true);
+					if (!c.includeTrashed) c.U(c.queryParams, "q", "trashed = false", true);
+					if (c.isFolderOnly) c.U(c.queryParams, "q", "mimeType = 'application/vnd.google-apps.folder'", true);
 				}
 				TextBuffer2 corpora = new TextBuffer2();
 				c.WriteResourcesMode(c.listResourcesScope, corpora);
@@ -1590,7 +1590,7 @@ namespace CloudStorage {
 				c.ApplyDefaultFields("files(copyRequiresWriterPermission,createdTime,description,fullFileExtension,iconLink,id,md5Checksum,mimeType,modifiedTime,name,originalFilename,owners(displayName,emailAddress),parents,driveId,resourceKey,size,starred,trashed,viewedByMe,webViewLink),nextPageToken");
 				bool continuing = c.pageToken.Length() > 0;
 				await c.SendCommandAsync("/drive/v3/files", 1, "");
-				if (!c.AccumulatePages || !continuing) c.ecu.Clear();
+				if (!c.AccumulatePages || !continuing) c.resources.Clear();
 				await c.SetFlagAsync(false);
 				c.Z(c.Text("/json/nextPageToken"));
 			}
@@ -1685,7 +1685,7 @@ namespace CloudStorage {
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
 					await c.ApplyFileInfoAsync(path + "/[" + index + "]", change);
-					c.ecr.Add(change);
+					c.changes.Add(change);
 					c.FireChangeList(change.GetExtension(), change.GetName(), change.IsOpen(), change.GetMime(), change.GetStatus());
 				}
 			}
@@ -1783,7 +1783,7 @@ namespace CloudStorage {
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);
-					c.ecs.Add(permission);
+					c.permissionList.Add(permission);
 					c.FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
 				}
 			}

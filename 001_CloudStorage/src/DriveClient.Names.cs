@@ -24,38 +24,38 @@ namespace CloudStorage {
 		private readonly TextBuffer2 resourceName = new TextBuffer2();
 		private bool useDomainAdminAccess;
 		/// <summary>Set while an upload session's status is asked for (CheckUploadStatus).</summary>
-		private bool eea;
+		private bool checkingUploadStatus;
 		private bool reportUploadLength = true;
 		private DriveJsonWriter jsonWriter;
 		private JsonInput errorInput;
 
-		private ObjectList2 ecu { get { return fileList; } }
+		private ObjectList2 resources { get { return fileList; } }
 		private ObjectList2 revisions { get { return fileList; } }
-		private ObjectList2 ecs { get { return excludedFileIds; } }
+		private ObjectList2 permissionList { get { return excludedFileIds; } }
 		private ObjectList2 permissions { get { return excludedFileIds; } }
-		private ObjectList2 ecv { get { return stringsList; } }
+		private ObjectList2 sharedDrives { get { return stringsList; } }
 		private ObjectList2 drives { get { return stringsList; } }
-		private ObjectList2 ecr { get { return fieldsList; } }
-		private FileLock ecq { get { return requestOptions; } }
-		private TextBuffer2 edt { get { return defaultFieldsMode; } }
-		private TextBuffer2 edo { get { return fileName; } }
+		private ObjectList2 changes { get { return fieldsList; } }
+		private FileLock about { get { return requestOptions; } }
+		private TextBuffer2 fieldsMode { get { return defaultFieldsMode; } }
+		private TextBuffer2 resumeUrl { get { return fileName; } }
 		private TextBuffer2 uploadSessionUrl { get { return fileName; } }
-		private TextBuffer2 ecx { get { return changesPageToken; } }
-		private TextBuffer2 edj { get { return startPageToken; } }
-		private TextBuffer2 w { get { return driveId; } }
+		private TextBuffer2 changesToken { get { return changesPageToken; } }
+		private TextBuffer2 startToken { get { return startPageToken; } }
+		private TextBuffer2 sharedDriveId { get { return driveId; } }
 		/// <summary>Changes are asked for in one shared drive when a drive id is set.</summary>
-		private bool edd { get { return driveId.Length() > 0; } }
-		private int edh { get { return maxResults; } }
-		private bool eds { get { return useDomainAdminAccess; } }
+		private bool inSharedDrive { get { return driveId.Length() > 0; } }
+		private int pageSize { get { return maxResults; } }
+		private bool domainAdminAccess { get { return useDomainAdminAccess; } }
 		private bool iby { get { return AccumulatePages; } }
 		private bool accumulateResults { get { return AccumulatePages; } }
 		private int permissionsPageSize { get { return maxPermissionResults; } }
 		private int revisionsPageSize { get { return maxResults; } }
 		private int drivesPageSize { get { return maxSharedDriveResults; } }
-		private bool icq { get { return isDirty; } set { isDirty = value; } }
+		private bool keepRequestState { get { return isDirty; } set { isDirty = value; } }
 		private bool batchInProgress { get { return isDirty; } set { isDirty = value; } }
 		private OAuthAuthorizer credentials { get { return authorizer; } }
-		private ObjectList2 icp { get { return AdditionalHeaders; } }
+		private ObjectList2 queryParams { get { return AdditionalHeaders; } }
 		private DriveJsonWriter httpSession { get { return jsonWriter ?? (jsonWriter = new DriveJsonWriter(RequestJson)); } }
 		private JsonInput jsonParser { get { return errorInput ?? (errorInput = new JsonInput(ResponseJson)); } }
 

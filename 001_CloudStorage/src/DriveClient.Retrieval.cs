@@ -102,7 +102,7 @@ namespace CloudStorage {
 		      drivePath.Append(']');
 		      await AddPermissionAsync(drivePath.GetText(), drive);
 		      // Each drive is stored before its event fires.
-		      ecv.Add(drive);
+		      sharedDrives.Add(drive);
 		      FireSharedDriveList(drive.GetSubject(), drive.GetSummary(), drive.GetTitle(), drive.IsValid(), drive.GetIndex(), drive.GetTotal());
 		    }
 		  }
