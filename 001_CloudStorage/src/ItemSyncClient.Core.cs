@@ -554,15 +554,15 @@ AddHeaderIfValue("type", userListType.GetText());
      result = "";
    }
  }
- else if (eue != null && eue.r(request)) {
-   result = await eue.p(request);
+ else if (authorizer != null && authorizer.r(request)) {
+   result = await authorizer.p(request);
  }
  else if (request.Matches("LogLevel")) {
    if (request.IsQuery()) {
      result = await this.GetBaseValueAsync(request);
    }
    else {
-     await eue.p(request);
+     await authorizer.p(request);
      result = await this.GetBaseValueAsync(request);
    }
  }
@@ -576,8 +576,8 @@ AddHeaderIfValue("type", userListType.GetText());
  }
  internal async Task CommitShareAsync() {
   // The share state is turned to text and stored through the base class.
-  await eue.v(true);
-  ExtraBuffer.Set(eue.M());
+  await authorizer.v(true);
+  ExtraBuffer.Set(authorizer.M());
   ExtraBuffer.UrlDecode();
   StoreBaseValue(ExtraBuffer.GetText());
  }
@@ -587,7 +587,7 @@ AddHeaderIfValue("type", userListType.GetText());
   itemId.Set(sourceItemId);
   folderId.Set(targetFolderId);
   await ExecuteCommandAsync(1);
-  return etp.GetText();
+  return answerId.GetText();
  }
  internal async Task<string> CreateFolderAsync(string folderName, string parentId) {
   pd();
@@ -598,7 +598,7 @@ AddHeaderIfValue("type", userListType.GetText());
   etq.Set(folderName);
   itemId.Set(parentId);
   await ExecuteCommandAsync(2);
-  return etp.GetText();
+  return answerId.GetText();
  }
  internal async Task<string> CreateLinkAsync(string ids) {
   pd();
@@ -612,7 +612,7 @@ AddHeaderIfValue("type", userListType.GetText());
   finally {
     itemIds.Clear();
   }
-  return etn.GetText();
+  return linkUri.GetText();
  }
 }
 }

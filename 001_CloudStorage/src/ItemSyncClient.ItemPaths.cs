@@ -44,7 +44,7 @@ namespace CloudStorage {
 			TextBuffer2 pathBuilder;
 			int index;
  
-			esu.Clear();
+			links.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
@@ -66,7 +66,7 @@ namespace CloudStorage {
 			int index;
 			TextBuffer2 pathBuilder;
 
-			est.Clear();
+			items.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
@@ -93,7 +93,7 @@ namespace CloudStorage {
 			int resultCount;
 			TextBuffer2 pathBuilder;
 
-			est.Clear();
+			items.Clear();
 			pathBuilder = new TextBuffer2();
 
 			// this is the number of items in the result page
@@ -130,7 +130,7 @@ namespace CloudStorage {
 			TextBuffer2 pathBuilder;
 			int index;
 
-			esw.Clear();
+			userList.Clear();
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
@@ -187,14 +187,14 @@ namespace CloudStorage {
 				// prepare the temporary file unless a transfer is being resumed
 				if (!hasPendingData)
 				{
-					GenerateTempPath(jx);
+					GenerateTempPath(encryptedPath);
 
-					await ProcessFileAsync(jx.GetText(), true, bodyBuffer, UploadStream);
+					await ProcessFileAsync(encryptedPath.GetText(), true, bodyBuffer, UploadStream);
 				}
 				flushed = true;
 
 				// use the size of the temporary file
-				fileSize = GetFileSize(jx.GetText());
+				fileSize = GetFileSize(encryptedPath.GetText());
 			}
 
 			ClearLogs();
@@ -213,8 +213,8 @@ namespace CloudStorage {
 					// The whole-file hash is computed once and kept across resumed calls until it
 					// is cleared at the end.
 					if (fileHash.Length() == 0)
-						L(null, jx.GetText(), fileHash);
-					await TransferFileAsync(fileSize, bodyBuffer, jx.GetText());
+						L(null, encryptedPath.GetText(), fileHash);
+					await TransferFileAsync(fileSize, bodyBuffer, encryptedPath.GetText());
 				}
 				else
 				{
@@ -233,15 +233,15 @@ namespace CloudStorage {
 			{
 				// The temporary file is removed only after the transfer finished without throwing;
 				// an exception leaves it for a resume.
-				DeleteFileQuietly(jx.GetText());
-				jx.Clear();
+				DeleteFileQuietly(encryptedPath.GetText());
+				encryptedPath.Clear();
 			}
 
 			ResetRequestState();
 
 			// Per-upload state is reset so the next upload starts with empty hashes, size zero and
 			// no finished flag.
-			eth.Reset();
+			chunk.Reset();
 			chunkHash.Clear();
 			fileHash.Clear();
 
@@ -263,7 +263,7 @@ namespace CloudStorage {
 				uploadFinished = true;
 			}
 			L(Chunk, "", chunkHash);
-			eth.Load(Chunk.GetBytes());
+			chunk.Load(Chunk.GetBytes());
 			await ExecuteCommandAsync(8);
 			// The offset only advances after the send returns, so a failed send leaves StartByte
 			// at the start of the same chunk.

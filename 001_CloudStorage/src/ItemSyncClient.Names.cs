@@ -13,31 +13,31 @@ namespace CloudStorage {
   internal partial class ItemSyncClient {
     private int permissionIndex;
 
-    private ObjectList2 est { get { return shareItems; } }
-    private ObjectList2 esu { get { return entityList; } }
-    private ObjectList2 esw { get { return noteList; } }
-    private ObjectList2 esv { get { return linkList; } }
-    private ObjectList2 permissions { get { return linkList; } }
+    private ObjectList2 items { get { return shareItems; } }
+    private ObjectList2 links { get { return shareLinks; } }
+    private ObjectList2 userList { get { return users; } }
+    private ObjectList2 esv { get { return permissionList; } }
+    private ObjectList2 permissions { get { return permissionList; } }
     private int ety { get { return permissionIndex; } set { permissionIndex = value; } }
-    private TextBuffer2 etp { get { return tempPath; } }
-    private TextBuffer2 etn { get { return uploadId; } }
-    private TextBuffer2 etq { get { return label; } }
-    private TextBuffer2 folderName { get { return label; } }
-    private new TextBuffer2 y { get { return folderId2; } }
-    private TextBuffer2 firstName { get { return folderId2; } }
-    private TextBuffer2 etl { get { return emailAddress2; } }
-    private TextBuffer2 lastName { get { return emailAddress2; } }
-    private new TextBuffer2 V { get { return sessionToken; } }
-    private TextBuffer2 company { get { return sessionToken; } }
-    private TextBuffer2 jx { get { return resolvedPath; } }
+    private TextBuffer2 answerId { get { return responseId; } }
+    private TextBuffer2 linkUri { get { return newLinkUri; } }
+    private TextBuffer2 etq { get { return newFolderName; } }
+    private TextBuffer2 folderName { get { return newFolderName; } }
+    private new TextBuffer2 y { get { return userFirstName; } }
+    private TextBuffer2 firstName { get { return userFirstName; } }
+    private TextBuffer2 etl { get { return userLastName; } }
+    private TextBuffer2 lastName { get { return userLastName; } }
+    private new TextBuffer2 V { get { return userCompany; } }
+    private TextBuffer2 company { get { return userCompany; } }
+    private TextBuffer2 encryptedPath { get { return encryptedCopyPath; } }
     private TextBuffer2 ics { get { return ExtraBuffer; } }
-    private ByteBuffer2 eth { get { return checksumBuffer; } }
+    private ByteBuffer2 chunk { get { return chunkData; } }
     private ByteBuffer2 uploadData { get { return bodyBuffer; } }
-    private OAuthAuthorizer eue { get { return oauthHelper; } }
+    private OAuthAuthorizer authorizer { get { return oauthHelper; } }
     private ContactFieldSink contact { get { return requestOptions; } }
     private PermissionOptionsData newPermission { get { return sessionInfo; } }
     /// <summary>A resumable (chunked) upload is sent as a streamed one.</summary>
-    private bool ick { get { return AutoCloseFlag; } }
+    private bool streamedUpload { get { return AutoCloseFlag; } }
     private TextBuffer2 localFile { get { return new TextBuffer2(GetLocalFile()); } }
 
     private void pd() { EnsureSubdomainSet(); }

@@ -111,15 +111,15 @@ namespace CloudStorage {
 			await ExecuteCommandAsync(22);
 		}
 
-		private async Task UpdateUserAsync(string userId, string name, string email, string company, string title)
+		private async Task UpdateUserAsync(string userId, string givenName, string familyName, string userEmail, string companyName)
 		{
 			pd();
 			jy(userId, "User id must be set before calling this method.");
 			this.userId.Set(userId);
-			y.Set(name);
-			etl.Set(email);
-			emailAddress.Set(company);
-			V.Set(title);
+			y.Set(givenName);
+			etl.Set(familyName);
+			emailAddress.Set(userEmail);
+			V.Set(companyName);
 			await ExecuteCommandAsync(18);
 		}
 
@@ -134,7 +134,7 @@ namespace CloudStorage {
 			this.fileName.Set(fileName);
 			itemId.Set(parentId);
 			await pe();
-			item_id = etp.GetText();
+			item_id = answerId.GetText();
 			return item_id;
 		}
 
@@ -142,7 +142,7 @@ namespace CloudStorage {
 		{
 			ItemDetailWriter item = new ItemDetailWriter();
 			await J(itemId, item);
-			est.Add(item);
+			items.Add(item);
 			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
 		}
 
@@ -150,7 +150,7 @@ namespace CloudStorage {
 		{
 			LinkOptionsData link = new LinkOptionsData();
 			await n(linkId, link);
-			esu.Add(link);
+			links.Add(link);
 			// The link is always added to the list; the event fires only when notify is true.
 			if (notify) FireLinkList(link.J(), link.S(), link.x(), link.p(), link.q(), link.r(), link.n(), link.K(), link.v(), link.Y(), link.o());
 		}
@@ -159,7 +159,7 @@ namespace CloudStorage {
 		{
 			ContactFieldSink user = new ContactFieldSink();
 			await f(userId, user);
-			esw.Add(user);
+			userList.Add(user);
 			FireUserList(user.Y(), user.S(), user.J(), user.e(), user.o(), user.b());
 		}
 
@@ -175,7 +175,7 @@ namespace CloudStorage {
 		{
 			ItemDetailWriter item = new ItemDetailWriter();
 			await i(itemId, item);
-			est.Add(item);
+			items.Add(item);
 			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
 		}
 		#endregion

@@ -31,10 +31,10 @@ namespace CloudStorage
 			int op=operation;
 			switch (op) {
 				case 1:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 2:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 5:
 					// Each list is cleared before parsing so entries from an earlier reply never
@@ -48,20 +48,20 @@ namespace CloudStorage
 				case 7:
 					await ReadToBufferAsync("/json/ChunkUri",fallbackItemId);
 					// With ick set, the same ChunkUri is also stored in primaryItemId.
-					if (ick) {
+					if (streamedUpload) {
 						await ReadToBufferAsync("/json/ChunkUri",primaryItemId);
 					}
 					break;
 				case 8:
-					await ReadToBufferAsync("/json/value/[1]/id",tempPath);
+					await ReadToBufferAsync("/json/value/[1]/id",responseId);
 					break;
 				case 10: case 29: case 30: case 31:
-					entityList.Clear(); 
+					shareLinks.Clear(); 
 					await ProcessLinkAsync("/json/",false);
-					await ReadToBufferAsync("/json/Uri",uploadId);
+					await ReadToBufferAsync("/json/Uri",newLinkUri);
 					break;
 				case 13:
-					entityList.Clear(); 
+					shareLinks.Clear(); 
 					await ProcessLinkAsync("/json/",true);
 					break;
 				case 14:
@@ -71,17 +71,17 @@ namespace CloudStorage
 					await ReadTokenAsync("/json/");
 					break;
 				case 16:
-					await ReadToBufferAsync("/json/id",tempPath);
+					await ReadToBufferAsync("/json/id",responseId);
 					break;
 				case 19:
-					noteList.Clear();  
+					users.Clear();  
 					await ProcessNotesAsync("/json/");
 					break;
 				case 20:
 					await ExchangeCodeAsync("/json/");
 					break;
 				case 23:
-					linkList.Clear();  
+					permissionList.Clear();  
 					await ProcessEntitiesAsync("/json/");
 					break;
 				case 24:

@@ -11,9 +11,9 @@ namespace CloudStorage
 		private bool deleteUserCompletely;
 		private ObjectList2 extraParams;
 		private ObjectList2 shareItems;
-		private ObjectList2 entityList;
-		private ObjectList2 linkList;
-		private ObjectList2 noteList;
+		private ObjectList2 shareLinks;
+		private ObjectList2 permissionList;
+		private ObjectList2 users;
 		private long totalBytes;
 		private bool forceSync;
 		private bool uploadFinished;
@@ -32,22 +32,22 @@ namespace CloudStorage
 		private TextBuffer2 primaryItemId;
 		private TextBuffer2 subdomain;
 		private ByteBuffer2 shareBody;
-		private ByteBuffer2 checksumBuffer;
+		private ByteBuffer2 chunkData;
 		private TextBuffer2 baseUrl;
 		private TextBuffer2 fallbackItemId;
-		private TextBuffer2 folderId2;
+		private TextBuffer2 userFirstName;
 		private TextBuffer2 emailAddress;
 		private TextBuffer2 subject;
 		private TextBuffer2 messageBody;
-		private TextBuffer2 sessionToken;
+		private TextBuffer2 userCompany;
 		private TextBuffer2 itemId;
 		private TextBuffer2 folderId;
-		private TextBuffer2 emailAddress2;
+		private TextBuffer2 userLastName;
 		private TextBuffer2 linkId;
-		private TextBuffer2 uploadId;
+		private TextBuffer2 newLinkUri;
 		private TextBuffer2 userId;
-		private TextBuffer2 tempPath;
-		private TextBuffer2 resolvedPath;
+		private TextBuffer2 responseId;
+		private TextBuffer2 encryptedCopyPath;
 		private TextBuffer2 fileName;
 		private TextBuffer2 chunkHash;
 		private TextBuffer2 fileHash;
@@ -55,7 +55,7 @@ namespace CloudStorage
 		private TextBuffer2 itemPath;
 		private TextBuffer2 searchQuery;
 		private TextBuffer2 customPath;
-		private TextBuffer2 label;
+		private TextBuffer2 newFolderName;
 		private StringList2 itemIds;
 		private StringList2 emails;
 		private ContactFieldSink requestOptions;
@@ -67,31 +67,31 @@ namespace CloudStorage
 			sessionInfo = new PermissionOptionsData();
 			extraParams = new ObjectList2();
 			shareItems = new ObjectList2();
-			entityList = new ObjectList2();
-			linkList = new ObjectList2();
-			noteList = new ObjectList2();
+			shareLinks = new ObjectList2();
+			permissionList = new ObjectList2();
+			users = new ObjectList2();
 			permissionMessage = new TextBuffer2();
 			bodyBuffer = new ByteBuffer2();
 			userListType = new TextBuffer2();
 			primaryItemId = new TextBuffer2();
 			subdomain = new TextBuffer2();
 			shareBody = new ByteBuffer2();
-			checksumBuffer = new ByteBuffer2();
+			chunkData = new ByteBuffer2();
 			baseUrl = new TextBuffer2();
 			fallbackItemId = new TextBuffer2();
-			folderId2 = new TextBuffer2();
+			userFirstName = new TextBuffer2();
 			emailAddress = new TextBuffer2();
 			subject = new TextBuffer2();
 			messageBody = new TextBuffer2();
-			sessionToken = new TextBuffer2();
+			userCompany = new TextBuffer2();
 			itemId = new TextBuffer2();
 			folderId = new TextBuffer2();
-			emailAddress2 = new TextBuffer2();
+			userLastName = new TextBuffer2();
 			linkId = new TextBuffer2();
-			uploadId = new TextBuffer2();
+			newLinkUri = new TextBuffer2();
 			userId = new TextBuffer2();
-			tempPath = new TextBuffer2();
-			resolvedPath = new TextBuffer2();
+			responseId = new TextBuffer2();
+			encryptedCopyPath = new TextBuffer2();
 			fileName = new TextBuffer2();
 			chunkHash = new TextBuffer2();
 			fileHash = new TextBuffer2();
@@ -99,7 +99,7 @@ namespace CloudStorage
 			itemPath = new TextBuffer2();
 			searchQuery = new TextBuffer2();
 			customPath = new TextBuffer2();
-			label = new TextBuffer2();
+			newFolderName = new TextBuffer2();
 			itemIds = new StringList2();
 			emails = new StringList2();
 			requestOptions = new ContactFieldSink();
@@ -138,36 +138,36 @@ namespace CloudStorage
 			requestOptions.C();
 			subdomain.Clear();
 			shareItems.Clear();
-			entityList.Clear();
+			shareLinks.Clear();
 			userListType.Clear();
-			linkList.Clear();
+			permissionList.Clear();
 			primaryItemId.Clear();
-			noteList.Clear();
-			folderId2.Clear();
+			users.Clear();
+			userFirstName.Clear();
 			emailAddress.Clear();
 			subject.Clear();
 			this.messageBody.Clear();
-			sessionToken.Clear();
+			userCompany.Clear();
 			itemId.Clear();
 			folderId.Clear();
-			emailAddress2.Clear();
+			userLastName.Clear();
 			linkId.Clear();
-			uploadId.Clear();
+			newLinkUri.Clear();
 			userId.Clear();
-			tempPath.Clear();
+			responseId.Clear();
 			fallbackItemId.Clear();
-			resolvedPath.Clear();
+			encryptedCopyPath.Clear();
 			fileName.Clear();
 			shareBody.Reset();
 			bodyBuffer.Reset();
-			checksumBuffer.Reset();
+			chunkData.Reset();
 			chunkHash.Clear();
 			this.fileHash.Clear();
 			this.customMethod.Clear();
 			itemPath.Clear();
 			searchQuery.Clear();
 			customPath.Clear();
-			label.Clear();
+			newFolderName.Clear();
 			baseUrl.Clear();
 			// The authorize endpoint is set again here, so a reset restores the same endpoint the
 			// constructor set.
@@ -217,15 +217,15 @@ namespace CloudStorage
 		}
 		public ObjectList2 GetEntityList()
 		{
-			return entityList;
+			return shareLinks;
 		}
 		public ObjectList2 GetLinkList()
 		{
-			return linkList;
+			return permissionList;
 		}
 		public ObjectList2 GetNoteList()
 		{
-			return noteList;
+			return users;
 		}
 		/// <summary>
 		/// This list is never cleared by ResetState, so its contents survive a reset.
@@ -330,9 +330,9 @@ namespace CloudStorage
 			{
 				return null;
 			}
-			for (int ad = 0; ad < entityList.Count; ad++)
+			for (int ad = 0; ad < shareLinks.Count; ad++)
 			{
-				LinkOptionsData af = (LinkOptionsData)entityList[ad];
+				LinkOptionsData af = (LinkOptionsData)shareLinks[ad];
 				if (base.CompareNames(aa, af.J()) == 0)
 				{
 					return af;
@@ -362,7 +362,7 @@ namespace CloudStorage
 			case 2:
 			case 8:
 			case 16:
-				tempPath.Clear();
+				responseId.Clear();
 				return;
 			case 7:
 				fallbackItemId.Clear();
@@ -375,7 +375,7 @@ namespace CloudStorage
 			case 29:
 			case 30:
 			case 31:
-				uploadId.Clear();
+				newLinkUri.Clear();
 				return;
 			case 28:
 				totalBytes = 0L;
@@ -452,7 +452,7 @@ namespace CloudStorage
 		}
 		private string GetTransferMode()
 		{
-			if (ick)
+			if (streamedUpload)
 			{
 				return "streamed";
 			}
