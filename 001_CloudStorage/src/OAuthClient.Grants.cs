@@ -45,7 +45,7 @@ namespace CloudStorage {
 				}
 				string FieldName = Field.x().ToLower(System.Globalization.CultureInfo.InvariantCulture);
 				if (FieldName.Equals("access_token")) {
-					this.a(Field.I());
+					this.StoreAccessToken(Field.I());
 					string[] TokenParts = StringUtil2.Split(this.currentAccessToken,".");
 					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
 						// The payload segment is base64url without padding, so it is padded back
@@ -71,24 +71,24 @@ namespace CloudStorage {
 					}
 				}
 				else if (FieldName.Equals("refresh_token")) {
-					this.T(Field.I());
+					this.StoreRefreshToken(Field.I());
 				}
 				else if (FieldName.Equals("token_type")) {
-					this.n(Field.I());
+					this.ParseTokenType(Field.I());
 				}
 				else if (FieldName.Equals("expires_in")) {
-					this.Y(Field.I());
+					this.SetExpiresIn(Field.I());
 				}
 			}
 			if (ReportErrors) {
 				// With ReportErrors, a transport error takes priority over any "error" field in
 				// the body.
 				if (PendingError != null) throw PendingError;
-				string ErrorCode = this.fK("error");
+				string ErrorCode = this.FindResponseField("error");
 				if (!string.IsNullOrEmpty(ErrorCode)) {
 					// Only grant mode 4 adds error_description to the message.
 					if (this.grantMode == 4) {
-						string ErrorDescription = this.fK("error_description");
+						string ErrorDescription = this.FindResponseField("error_description");
 						throw new ApiException(811, "Error: " + ErrorCode + ((ErrorDescription.Length > 0) ? (", description: " + ErrorDescription) : ""));
 					}
 					else {
@@ -99,7 +99,7 @@ namespace CloudStorage {
 		}
 
 		private async System.Threading.Tasks.Task AuthorizeAsync(bool allowMissingCode, bool ForceAuthorize) {
-			if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
+			if (!this.CanLaunchBrowser()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
 			// The local listener is started only when no redirect URI is set or authorization is
 			// forced. An existing redirect URI is never overwritten.
 			if (string.IsNullOrEmpty(this.redirectUri) | ForceAuthorize) {
@@ -107,7 +107,7 @@ namespace CloudStorage {
 				{
 					await this.fi();
 				}
-				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
+				if (string.IsNullOrEmpty(this.redirectUri)) this.redirectUri = ((this.WebServerSsl()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
 			}
 			// After the first request, the authorization URL is regenerated on each call.
 			if (this.AuthorizationRequest) {
@@ -116,14 +116,14 @@ namespace CloudStorage {
 			this.AuthorizationRequest = true;
 			// These are one-element arrays so the LaunchBrowser handler can replace the URL and
 			// the browser argument. An empty argument means no browser is launched.
-			string[] BrowserLaunchArgs = new string[] { OAuthClient.pg() };
+			string[] BrowserLaunchArgs = new string[] { OAuthClient.BrowserCommand() };
 			if (this.clientProfile == 3) BrowserLaunchArgs[0] = "";
 			string[] AuthUrls = new string[] { this.AuthorizationUrl };
 			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
 			this.AuthorizationUrl = AuthUrls[0];
 			if (!string.IsNullOrEmpty(BrowserLaunchArgs[0])) {
 				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
-				OAuthClient.v(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
+				OAuthClient.LaunchBrowser(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
 			}
 			if (this.webServer.M()) {
 				this.webServer.J(true);
@@ -199,34 +199,34 @@ namespace CloudStorage {
 			}
 			this.jwtAssertion = "";
 			TextBuilder CurrentSegment = new TextBuilder();
-			OAuthClient.fX(CurrentSegment);
-			OAuthClient.M("typ", "JWT", CurrentSegment);
-			OAuthClient.M("alg", this.jwtSignatureAlgorithm, CurrentSegment);
+			OAuthClient.BeginJson(CurrentSegment);
+			OAuthClient.AddJsonString("typ", "JWT", CurrentSegment);
+			OAuthClient.AddJsonString("alg", this.jwtSignatureAlgorithm, CurrentSegment);
 			if (this.JwtServiceProvider == 1) {
 				CertificateHandle Certificate = new CertificateHandle(this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject);
-				OAuthClient.M("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.Thumbprint())), CurrentSegment);
+				OAuthClient.AddJsonString("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.Thumbprint())), CurrentSegment);
 				Certificate = null;
 			}
-			OAuthClient.fY(CurrentSegment);
+			OAuthClient.EndJson(CurrentSegment);
 			this.jwtAssertion = StringUtil2.W(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
 			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
 			CurrentSegment = new TextBuilder();
-			OAuthClient.fX(CurrentSegment);
-			OAuthClient.M("iss", this.JwtIssuer, CurrentSegment);
-			OAuthClient.M("scope", this.authorizationScope, CurrentSegment);
-			OAuthClient.M("aud", this.JwtAudience, CurrentSegment);
-			OAuthClient.M("iat", IssuedAtSeconds, CurrentSegment);
+			OAuthClient.BeginJson(CurrentSegment);
+			OAuthClient.AddJsonString("iss", this.JwtIssuer, CurrentSegment);
+			OAuthClient.AddJsonString("scope", this.authorizationScope, CurrentSegment);
+			OAuthClient.AddJsonString("aud", this.JwtAudience, CurrentSegment);
+			OAuthClient.AddJsonNumber("iat", IssuedAtSeconds, CurrentSegment);
 			// exp is iat plus JwtValidityTime. For example, 1000 + 3600 gives 4600.
-			OAuthClient.M("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
-			OAuthClient.M("sub", this.JwtSubject, CurrentSegment);
-			OAuthClient.fY(CurrentSegment);
+			OAuthClient.AddJsonNumber("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
+			OAuthClient.AddJsonString("sub", this.JwtSubject, CurrentSegment);
+			OAuthClient.EndJson(CurrentSegment);
 			this.jwtAssertion += "." + StringUtil2.W(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
 			if (!string.IsNullOrEmpty(this.jwtSignatureAlgorithm) && StringUtil2.EqualsIgnoreCase(this.jwtSignatureAlgorithm, "RS256")) {
-				this.jwtAssertion += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.C(this.jwtAssertion, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
+				this.jwtAssertion += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.SignJwt(this.jwtAssertion, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {
 				throw new ApiException(814, "Invalid JWT signature algorithm.");
@@ -237,26 +237,26 @@ namespace CloudStorage {
 
 		private async System.Threading.Tasks.Task BrowserLoginAsync() {
 			if (string.IsNullOrEmpty(this.currentAccessToken)) {
-				if (!this.fM()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
+				if (!this.CanLaunchBrowser()) throw new ApiException(816, "AllowLaunchBrowser is false, launch browser failed.");
 				if (string.IsNullOrEmpty(this.redirectUri)) {
 					if (!this.webServer.M())
 					{
 						await this.fi();
 					}
-					this.redirectUri = ((this.pf()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
+					this.redirectUri = ((this.WebServerSsl()) ? "https" : "http") + "://" + this.WebServerHost + ":" + this.webServer.Af();
 				}
 				if (this.AuthorizationRequest) {
 					this.AuthorizationUrl = await this.fV();
 				}
 				this.AuthorizationRequest = true;
-				string[] BrowserArgs = new string[] { OAuthClient.pg() };
+				string[] BrowserArgs = new string[] { OAuthClient.BrowserCommand() };
 				if (this.clientProfile == 3) BrowserArgs[0] = "";
 				string[] AuthUrls = new string[] { this.AuthorizationUrl };
 				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
 				this.AuthorizationUrl = AuthUrls[0];
 				if (!string.IsNullOrEmpty(BrowserArgs[0])) {
 					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
-					OAuthClient.v(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
+					OAuthClient.LaunchBrowser(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
 				}
 				if (this.webServer.M()) {
 					this.webServer.J(true);

@@ -157,7 +157,7 @@ namespace CloudStorage {
 		public void SetAccessToken(string value) { currentAccessToken = value ?? ""; }
 		public string GetCacheFile() { return cacheFile; }
 		public void SetCacheFile(string value) { cacheFile = value ?? ""; }
-		public void AddParam(string name, string value) { M(name, value); }
+		public void AddParam(string name, string value) { SetParameter(name, value); }
 		public string GetAuthorizationUrl() { return AuthorizationUrl; }
 
 		/// <summary>GetAuthorizationURL: the authorization URL built from the settings.</summary>
@@ -228,21 +228,21 @@ namespace CloudStorage {
 		private void pE() { ResetPendingCodes(); }
 
 		// Token values.
-		private void a(string accessToken) { currentAccessToken = accessToken ?? ""; }
-		private void T(string refreshToken) { currentRefreshToken = refreshToken ?? ""; }
-		private new string S() { return currentRefreshToken; }
-		private void n(string value) { tokenType = StringUtil2.EqualsIgnoreCase((value ?? "").Trim(), "Bearer") ? 0 : 1; }
-		private void r(string code) { authorizationCode = code ?? ""; }
-		private void Y(string expiresIn) {
+		private void StoreAccessToken(string accessToken) { currentAccessToken = accessToken ?? ""; }
+		private void StoreRefreshToken(string refreshToken) { currentRefreshToken = refreshToken ?? ""; }
+		private new string ReadRefreshToken() { return currentRefreshToken; }
+		private void ParseTokenType(string value) { tokenType = StringUtil2.EqualsIgnoreCase((value ?? "").Trim(), "Bearer") ? 0 : 1; }
+		private void StoreAuthorizationCode(string code) { authorizationCode = code ?? ""; }
+		private void SetExpiresIn(string expiresIn) {
 			long seconds;
 			tokenLifetime = long.TryParse((expiresIn ?? "").Trim(), out seconds) ? seconds : 0;
 			deviceSecondsLeft = (int)Math.Min(int.MaxValue, tokenLifetime);
 		}
-		private long pC() { return tokenLifetime; }
+		private long GetExpiresIn() { return tokenLifetime; }
 		public long GetAccessTokenExpiration() { return tokenLifetime; }
-		private new string C() { return currentAccessToken; }
+		private new string ReadAccessToken() { return currentAccessToken; }
 		private string GetAuthorizationTokenType() { return tokenType == 0 ? "Bearer" : "Unknown"; }
-		private void SetAuthorizationTokenType(string value) { n(value); }
+		private void SetAuthorizationTokenType(string value) { ParseTokenType(value); }
 		private string GetWebServerResponse() { return ResponseSuccessMarkup; }
 		private void SetWebServerResponse(string value) { ResponseSuccessMarkup = value ?? ""; }
 		private string GetWebServerFailedResponse() { return ResponseFailureMarkup; }
@@ -253,37 +253,37 @@ namespace CloudStorage {
 		private void SetJwtJsonKey(string value) { jwtJsonKey = value ?? ""; }
 		private string GetOffice365Resource() { return office365Resource; }
 		private void SetOffice365Resource(string value) { office365Resource = value ?? ""; }
-		private string fh() { return office365Resource; }
-		private void fv(string resource) { office365Resource = resource ?? ""; }
-		private int pN() { return webServerPort; }
-		private bool pf() { return webServerSsl; }
-		private bool fM() { return allowLaunchBrowser; }
-		private bool fg(int grant) { return grantMode == grant; }
+		private string ReadOffice365Resource() { return office365Resource; }
+		private void StoreOffice365Resource(string resource) { office365Resource = resource ?? ""; }
+		private int WebServerPort() { return webServerPort; }
+		private bool WebServerSsl() { return webServerSsl; }
+		private bool CanLaunchBrowser() { return allowLaunchBrowser; }
+		private bool IsGrantType(int grant) { return grantMode == grant; }
 		/// <summary>An access token is expected from the flow (admin consent gives none).</summary>
-		private bool pb() { return grantMode != 4; }
+		private bool ExpectsAccessToken() { return grantMode != 4; }
 		/// <summary>Neither a client nor an authorization server is set.</summary>
-		private bool fd() { return string.IsNullOrEmpty(clientId) && string.IsNullOrEmpty(serverAuthUrl); }
-		private string o() { return serverAuthUrl; }
-		private void g(string value) { serverAuthUrl = value ?? ""; }
+		private bool HasNoClientOrServer() { return string.IsNullOrEmpty(clientId) && string.IsNullOrEmpty(serverAuthUrl); }
+		private string ReadServerAuthUrl() { return serverAuthUrl; }
+		private void StoreServerAuthUrl(string value) { serverAuthUrl = value ?? ""; }
 		private string fT(string input) { return StringUtil2.T(input); }
 
 		// The client key of the token cache: grant type, client id, secret, URLs and scope.
-		private string M() { return grantMode.ToString(); }
-		private string x() { return clientId; }
-		private string l() { return clientSecret; }
-		private new string K() { return serverAuthUrl; }
-		private string T() { return serverTokenUrl; }
-		private string b() { return authorizationScope; }
-		private string fY() { return r(grantMode, clientId, clientSecret, serverAuthUrl, serverTokenUrl, authorizationScope); }
+		private string KeyGrantType() { return grantMode.ToString(); }
+		private string KeyClientId() { return clientId; }
+		private string KeyClientSecret() { return clientSecret; }
+		private new string KeyServerAuthUrl() { return serverAuthUrl; }
+		private string KeyServerTokenUrl() { return serverTokenUrl; }
+		private string KeyScope() { return authorizationScope; }
+		private string ClientKey() { return CacheRecordHeader(grantMode, clientId, clientSecret, serverAuthUrl, serverTokenUrl, authorizationScope); }
 		/// <summary>The cache file's record header of a client.</summary>
-		private static string r(int grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
+		private static string CacheRecordHeader(int grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
 			return "OauthGrantType=" + grantType + "\r\nOauthClientID=" + clientId + "\r\nOauthClientSecret=" + clientSecret + "\r\nOauthServerAuthURL=" + authUrl + "\r\nOauthServerTokenURL=" + tokenUrl + "\r\nOauthAuthorizationScope=" + scope + "\r\n";
 		}
 		private static string SharedKey(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope) {
-			return r(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
+			return CacheRecordHeader(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
 		}
 		/// <summary>Reads the process-wide token of a client into the slots (left as they are when there is none).</summary>
-		private static void H(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string[] tokens, string[] refreshTokens, long[] timestamps, long[] lifetimes) {
+		private static void ReadSharedToken(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string[] tokens, string[] refreshTokens, long[] timestamps, long[] lifetimes) {
 			string[] record;
 			lock (SharedTokens) {
 				if (!SharedTokens.TryGetValue(SharedKey(grantType, clientId, clientSecret, authUrl, tokenUrl, scope), out record)) return;
@@ -295,7 +295,7 @@ namespace CloudStorage {
 			lifetimes[0] = long.Parse(record[3]);
 		}
 		/// <summary>Keeps a client's token for the other clients of this process.</summary>
-		private static void X(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string token, string refreshToken, long timestamp, long lifetime) {
+		private static void StoreSharedToken(string grantType, string clientId, string clientSecret, string authUrl, string tokenUrl, string scope, string token, string refreshToken, long timestamp, long lifetime) {
 			lock (SharedTokens) {
 				SharedTokens[SharedKey(grantType, clientId, clientSecret, authUrl, tokenUrl, scope)] = new[] { token, refreshToken, timestamp.ToString(), lifetime.ToString() };
 			}
@@ -303,18 +303,18 @@ namespace CloudStorage {
 
 		// Form fields and parameters.
 		/// <summary>The value of a field of the last token response (or of the return URL's query), "" when absent.</summary>
-		private string fK(string name) {
+		private string FindResponseField(string name) {
 			for (int i = 0; i < responseFields.Count; i++) {
 				HttpHeader field = (HttpHeader)responseFields[i];
 				if (!field.GetFlag() && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return field.GetValue();
 			}
 			return "";
 		}
-		private string GetResponseField(string name) { return fK(name); }
+		private string GetResponseField(string name) { return FindResponseField(name); }
 		/// <summary>The value of a field of the selected JSON node.</summary>
-		private string fj(string name) { return jsonReader.GetChildText(name); }
+		private string GetJsonField(string name) { return jsonReader.GetChildText(name); }
 		/// <summary>The index of a parameter (flagged entry) by name, -1 when there is none.</summary>
-		private int Y(string name, bool parameter) {
+		private int IndexOfField(string name, bool parameter) {
 			for (int i = 0; i < responseFields.Count; i++) {
 				HttpHeader field = (HttpHeader)responseFields[i];
 				if (field.GetFlag() == parameter && StringUtil2.EqualsIgnoreCase(field.GetName(), name)) return i;
@@ -322,15 +322,15 @@ namespace CloudStorage {
 			return -1;
 		}
 		/// <summary>Sets a parameter of the authorization URL.</summary>
-		private void M(string name, object value) {
+		private void SetParameter(string name, object value) {
 			string text = value == null ? "" : value.ToString();
-			int index = Y(name, true);
+			int index = IndexOfField(name, true);
 			if (index >= 0) ((HttpHeader)responseFields[index]).SetValue(text);
 			else responseFields.Add(new HttpHeader(name, text));
 		}
 
 		/// <summary>Splits text at a separator into items.</summary>
-		private void v(string text, string separator, StringList2 items) {
+		private void SplitList(string text, string separator, StringList2 items) {
 			items.Clear();
 			if (string.IsNullOrEmpty(text)) return;
 			foreach (string item in text.Split(new[] { separator }, StringSplitOptions.None)) items.Add(item);
@@ -341,7 +341,7 @@ namespace CloudStorage {
 		/// <summary>An AuthorizationURL that the caller sets is used as it is (not built again).</summary>
 		private static bool ParseAuthorizationUrl(string url) { return string.IsNullOrEmpty(url); }
 		/// <summary>The program that opens a URL on this system.</summary>
-		private static string pg() {
+		private static string BrowserCommand() {
 			switch (Environment.OSVersion.Platform) {
 				case PlatformID.Win32NT: return "explorer.exe";
 				case PlatformID.MacOSX: return "open";
@@ -349,7 +349,7 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>Opens the URL with the browser command; waits for the command when asked.</summary>
-		private static void v(string command, string url, bool wait, bool createNoWindow) {
+		private static void LaunchBrowser(string command, string url, bool wait, bool createNoWindow) {
 			ProcessStartInfo start = new ProcessStartInfo(command, "\"" + url.Replace("\"", "%22") + "\"");
 			start.UseShellExecute = false;
 			start.CreateNoWindow = createNoWindow;
@@ -362,7 +362,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The PKCE code challenge of the verifier (made on first use): S256 or plain.</summary>
-		private string fW() {
+		private string CodeChallenge() {
 			if (codeVerifier.Length == 0) {
 				byte[] random = new byte[32];
 				using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(random);
@@ -376,13 +376,13 @@ namespace CloudStorage {
 		}
 
 		// The JWT writer.
-		private static void fX(TextBuilder json) { json.Append("{"); }
-		private static void fY(TextBuilder json) { json.Append("}"); }
-		private static void M(string name, string value, TextBuilder json) {
+		private static void BeginJson(TextBuilder json) { json.Append("{"); }
+		private static void EndJson(TextBuilder json) { json.Append("}"); }
+		private static void AddJsonString(string name, string value, TextBuilder json) {
 			AddComma(json);
 			json.Append("\"").Append(name).Append("\":\"").Append((value ?? "").Replace("\\", "\\\\").Replace("\"", "\\\"")).Append("\"");
 		}
-		private static void M(string name, long value, TextBuilder json) {
+		private static void AddJsonNumber(string name, long value, TextBuilder json) {
 			AddComma(json);
 			json.Append("\"").Append(name).Append("\":").Append(value.ToString());
 		}
@@ -391,7 +391,7 @@ namespace CloudStorage {
 			if (text.Length > 0 && text[text.Length - 1] != '{') json.Append(",");
 		}
 		/// <summary>The RS256 signature of the JWT's header and claims, with the certificate's private key.</summary>
-		private static byte[] C(string signingInput, int storeType, string store, string password, string subject) {
+		private static byte[] SignJwt(string signingInput, int storeType, string store, string password, string subject) {
 			X509Certificate2 certificate;
 			try {
 				certificate = new X509Certificate2(store, password, X509KeyStorageFlags.Exportable);

@@ -89,7 +89,7 @@ namespace CloudStorage {
       }
       // hfd holds four strings per key in hfc: access token, refresh token, timestamp, expires-in.
       // Key index 2 maps to hfd[8..11].
-      int index = cachedTokenKeys.IndexOf(fY());
+      int index = cachedTokenKeys.IndexOf(ClientKey());
       if (index >= 0) {
         tokens[0] = cachedTokenValues[index * 4];
         refreshTokens[0] = cachedTokenValues[index * 4 + 1];
@@ -202,7 +202,7 @@ namespace CloudStorage {
               if (accessToken.Length == 0 && refreshToken.Length == 0) {
                 throw new Exception("'OauthToken' and'OauthRefreshToken' is missing.");
               }
-              string oauthClient = r(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
+              string oauthClient = CacheRecordHeader(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
               await K(oauthClient, accessToken, refreshToken, long.Parse(timestamp), long.Parse(expiresIn), false);
               iT("Loaded OAuth cache file '" + cacheFile + "' successfully.");
             }
@@ -277,7 +277,7 @@ namespace CloudStorage {
     }
 
     public async System.Threading.Tasks.Task StartWebServerAsync() {
-      await webServer.K(WebServerHost, pN());
+      await webServer.K(WebServerHost, WebServerPort());
     }
 
     protected async System.Threading.Tasks.Task WaitForWebServerAsync() {
@@ -307,7 +307,7 @@ namespace CloudStorage {
       string responseText = null;
       try {
         LF(CharsetHolder.awa);
-        LW(TokenInfoUrl + "?access_token=" + C());
+        LW(TokenInfoUrl + "?access_token=" + ReadAccessToken());
         await LY(1);
       } catch (ApiException caughtError) {
         loginError = caughtError;

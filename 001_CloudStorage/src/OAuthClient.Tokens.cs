@@ -33,7 +33,7 @@ internal partial class OAuthClient: HttpRequestSender {
 
     // Names are matched case-insensitively by lowercasing with the invariant culture.
     name = name.ToLower(System.Globalization.CultureInfo.InvariantCulture);
-    index = Y(name, true);
+    index = IndexOfField(name, true);
     if (index >= 0) ((HttpHeader)responseFields[index]).SetValue(value);
     else responseFields.Add(new HttpHeader(name.ToLower(System.Globalization.CultureInfo.InvariantCulture), value));
   }
@@ -57,21 +57,21 @@ internal partial class OAuthClient: HttpRequestSender {
     long[] lifetimes = new long[1];
 
     await e(tokens, refreshTokens, timestamps, lifetimes);
-    H(M(), x(), l(), K(), T(), b(), tokens, refreshTokens, timestamps, lifetimes);
+    ReadSharedToken(KeyGrantType(), KeyClientId(), KeyClientSecret(), KeyServerAuthUrl(), KeyServerTokenUrl(), KeyScope(), tokens, refreshTokens, timestamps, lifetimes);
     // A cached token is reused only while under 90% of its lifetime has passed; with a 3600 s
     // lifetime that is 3,240,000 ms after the timestamp.
     if ((0 < tokens[0].Length) && (MonotonicClock.NowMilliseconds() < timestamps[0] + lifetimes[0] * 1000 * 0.9)) return tokens[0];
 
     if (interactive) {
-      if (fd()) {
-        g("https://oauth.nsoftware.example/oauth");
+      if (HasNoClientOrServer()) {
+        StoreServerAuthUrl("https://oauth.nsoftware.example/oauth");
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
-      else if (!o().Equals("")) {
+      else if (!ReadServerAuthUrl().Equals("")) {
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + pN().ToString()));
+        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
     }
@@ -82,7 +82,7 @@ internal partial class OAuthClient: HttpRequestSender {
       #pragma warning disable CS0618 // Type or member is obsolete
       iT("Refreshing OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
-      T(refreshTokens[0]);
+      StoreRefreshToken(refreshTokens[0]);
     }
     else {
       #pragma warning disable CS0618 // Type or member is obsolete
@@ -95,13 +95,13 @@ internal partial class OAuthClient: HttpRequestSender {
     // The stored token has no "Bearer " prefix, since the header is rebuilt from the bare token.
     if (token.StartsWith("Bearer ", StringComparison.Ordinal)) token = StringUtil2.SubstringFrom(token, "Bearer ".Length);
     timestamps[0] = MonotonicClock.NowMilliseconds();
-    lifetimes[0] = pC();
+    lifetimes[0] = GetExpiresIn();
     #pragma warning disable CS0618 // Type or member is obsolete
     iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
     #pragma warning restore CS0618 // Type or member is obsolete
     // The record is saved before the in-memory copy is updated.
-    await SaveTokenRecordAsync(fY(), token, S(), timestamps[0], lifetimes[0], true);
-    X(M(), x(), l(), K(), T(), b(), token, S(), timestamps[0], lifetimes[0]);
+    await SaveTokenRecordAsync(ClientKey(), token, ReadRefreshToken(), timestamps[0], lifetimes[0], true);
+    StoreSharedToken(KeyGrantType(), KeyClientId(), KeyClientSecret(), KeyServerAuthUrl(), KeyServerTokenUrl(), KeyScope(), token, ReadRefreshToken(), timestamps[0], lifetimes[0]);
 
     if (interactive && webServer.M()) await fo();
     return token;
@@ -140,34 +140,34 @@ internal partial class OAuthClient: HttpRequestSender {
       if (clientProfile == 2) {
 
         await pR();
-        if (StringUtil2.IsNullOrEmpty(fK("verification_url"))) return fK("verification_uri");
-        return fK("verification_url");
+        if (StringUtil2.IsNullOrEmpty(FindResponseField("verification_url"))) return FindResponseField("verification_uri");
+        return FindResponseField("verification_url");
 
       }
       buffer.Set(serverAuthUrl);
       // Parameters are appended with '&' when ServerAuthURL already carries a query string,
       // otherwise with '?'.
       buffer.Append(serverAuthUrl.IndexOf("?", StringComparison.Ordinal) < 0 ? '?' : '&');
-      M("client_id", clientId);
-      if (StringUtil2.IsNullOrEmpty(responseType)) M("response_type", fg(1) ? "token" : "code");
-      else M("response_type", responseType);
-      M("redirect_uri", redirectUri);
-      M("scope", authorizationScope);
-      M("state", authState);
+      SetParameter("client_id", clientId);
+      if (StringUtil2.IsNullOrEmpty(responseType)) SetParameter("response_type", IsGrantType(1) ? "token" : "code");
+      else SetParameter("response_type", responseType);
+      SetParameter("redirect_uri", redirectUri);
+      SetParameter("scope", authorizationScope);
+      SetParameter("state", authState);
       // The PKCE challenge is sent only for grant mode 0; the method name is added only for S256,
       // other non-zero methods send the challenge alone.
       if ((grantMode == 0) && (CodeChallengeMethod != 0)) {
-        M("code_challenge", fW());
-        if (CodeChallengeMethod == 2) M("code_challenge_method", "S256");
+        SetParameter("code_challenge", CodeChallenge());
+        if (CodeChallengeMethod == 2) SetParameter("code_challenge_method", "S256");
       }
     }
     else {
       // Admin consent uses a fixed endpoint and sends only client id, redirect and state plus
       // flagged extra parameters.
       buffer.Set("https://login.microsoftonline.com/common/adminconsent?");
-      M("client_id", clientId);
-      M("redirect_uri", redirectUri);
-      M("state", authState);
+      SetParameter("client_id", clientId);
+      SetParameter("redirect_uri", redirectUri);
+      SetParameter("state", authState);
     }
     for (index = 0; index < responseFields.Count; index++) {
       header = (HttpHeader)responseFields[index];
@@ -220,7 +220,7 @@ internal partial class OAuthClient: HttpRequestSender {
     else {
       await fm(true);
     }
-    if (pb() && string.IsNullOrEmpty(currentAccessToken)) throw new ApiException(801, "The server did not return an access token.");
+    if (ExpectsAccessToken() && string.IsNullOrEmpty(currentAccessToken)) throw new ApiException(801, "The server did not return an access token.");
     // Any non-zero token type is rejected; only Bearer is accepted.
     if (tokenType != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)

@@ -32,7 +32,7 @@ namespace CloudStorage
 
 
 			StringList2 pairs = new StringList2();
-			this.v(query, "&", pairs);
+			this.SplitList(query, "&", pairs);
 			this.responseFields.Clear();
 			{
 				StringList2 pair = new StringList2();
@@ -40,7 +40,7 @@ namespace CloudStorage
 				for (pairIndex = 0; pairIndex < pairs.Count(); pairIndex++)
 				{
 					pair.Clear();
-					this.v(pairs.Get(pairIndex), "=", pair);
+					this.SplitList(pairs.Get(pairIndex), "=", pair);
 
 					// The AS may return a "key" with no "value".
 					if (pair.Count() == 2)
@@ -81,7 +81,7 @@ namespace CloudStorage
 					}
 				}
 			}
-			else if (this.fg(1))
+			else if (this.IsGrantType(1))
 			{
 				
 				if (path.Equals("/nsoftwareURLFragmentResolver"))
@@ -97,24 +97,24 @@ namespace CloudStorage
 						value = header.GetValue();
 						if (key.Equals("access_token"))
 						{
-							this.a(value);
+							this.StoreAccessToken(value);
 							succeeded = true;
 						}
 						else if (key.Equals("refresh_token"))
 						{
-							this.T(value);
+							this.StoreRefreshToken(value);
 						}
 						else if (key.Equals("token_type"))
 						{
-							this.n(value);
+							this.ParseTokenType(value);
 						}
 						else if (key.Equals("expires_in"))
 						{
-							this.Y(value);
+							this.SetExpiresIn(value);
 						}
 						else if (key.Equals("code"))
 						{
-							this.r(value);
+							this.StoreAuthorizationCode(value);
 						}
 					}
 				}

@@ -303,10 +303,10 @@ namespace CloudStorage {
             // The reply fields read below must come from this request, so they are read only after
             // it completes.
             await this.e(this.serverAuthUrl, body.GetText(), true);
-            this.authorizationCode = this.fK("device_code");
-            this.Y(this.fK("expires_in"));
+            this.authorizationCode = this.FindResponseField("device_code");
+            this.SetExpiresIn(this.FindResponseField("expires_in"));
             string interval;
-            interval = this.fK("interval");
+            interval = this.FindResponseField("interval");
             // When the reply has no interval, the current PollingInterval is kept.
             if ((string.IsNullOrEmpty(interval) == false))            //  interval is optional.
             {
@@ -359,7 +359,7 @@ namespace CloudStorage {
                 this.deviceSecondsLeft = (this.deviceSecondsLeft - this.PollingInterval);
                 // The same body is sent on every poll.
                 await this.e(this.serverTokenUrl, body.GetText(), false);
-                error = this.fK("error");
+                error = this.FindResponseField("error");
             }
 
             // Any non-empty error fails here. That includes authorization_pending still being the
@@ -479,9 +479,9 @@ namespace CloudStorage {
 
             // When both Office 365 settings are present and fh() is empty, the discovery address
             // is passed to fv before the token request is sent.
-            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.fh()) == true))
+            if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.ReadOffice365Resource()) == true))
             {
-                this.fv("https://api.office.com/discovery/");
+                this.StoreOffice365Resource("https://api.office.com/discovery/");
             }
 
             // Extra form variables are appended in index order after the grant fields.
@@ -564,15 +564,15 @@ namespace CloudStorage {
                         itemPath = String.Concat(valuePath, ("/["), index.ToString(), ("]"));
                         this.jsonReader.cY(itemPath);
                         string capability;
-                        capability = this.fj(("capability"));
+                        capability = this.GetJsonField(("capability"));
                         string apiVersion;
-                        apiVersion = this.fj(("serviceApiVersion"));
+                        apiVersion = this.GetJsonField(("serviceApiVersion"));
                         // The first entry whose capability and API version both match wins, and
                         // later entries are not examined.
                         if ((StringUtil2.EqualsIgnoreCase(capability, this.Office365ServiceCapability) == true && StringUtil2.EqualsIgnoreCase(apiVersion, this.Office365ServiceApiVersion) == true))
                         {
-                            this.Office365ServiceEndpoint = this.fj(("serviceEndpointUri"));
-                            resourceId = this.fj(("serviceResourceId"));
+                            this.Office365ServiceEndpoint = this.GetJsonField(("serviceEndpointUri"));
+                            resourceId = this.GetJsonField(("serviceResourceId"));
                             break;
                         }
 
@@ -603,7 +603,7 @@ namespace CloudStorage {
             }
 
             // The matched resource id is passed to fv before fm(true) is called.
-            this.fv(resourceId);
+            this.StoreOffice365Resource(resourceId);
             await this.fm(true);
         }
     }
