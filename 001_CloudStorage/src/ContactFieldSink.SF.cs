@@ -3,19 +3,19 @@ namespace CloudStorage {
 	/// text6 creation date. The short getters give the UserList event's values in its order: Y id, S first name,
 	/// J last name, e company, o email, b creation date.</summary>
 	internal sealed partial class ContactFieldSink {
-		public void C() { Reset(); }
-		public void e(string value) { text1.Set(value); }
-		public string Y() { return text1.GetText(); }
-		public void K(string value) { text2.Set(value); }
+		public void Clear() { Reset(); }
+		public void SetId(string value) { text1.Set(value); }
+		public string GetId() { return text1.GetText(); }
+		public void SetFirstName(string value) { text2.Set(value); }
 		public string S() { return text2.GetText(); }
-		public void H(string value) { text3.Set(value); }
+		public void SetLastName(string value) { text3.Set(value); }
 		public string J() { return text3.GetText(); }
-		public void v(string value) { text4.Set(value); }
+		public void SetCompany(string value) { text4.Set(value); }
 		public string e() { return text4.GetText(); }
-		public void p(string value) { text5.Set(value); }
+		public void SetEmail(string value) { text5.Set(value); }
 		public string o() { return text5.GetText(); }
-		public void r(string value) { text6.Set(value); }
-		public string b() { return text6.GetText(); }
+		public void SetCreationDate(string value) { text6.Set(value); }
+		public string GetCreationDate() { return text6.GetText(); }
 		public string GetFirstName() { return text2.GetText(); }
 		public string GetLastName() { return text3.GetText(); }
 		public string GetCompany() { return text4.GetText(); }

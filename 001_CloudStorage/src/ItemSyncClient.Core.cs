@@ -451,9 +451,9 @@ AddHeaderIfValue("type", userListType.GetText());
  /// </summary>
  private void BuildPermissionBody(TextBuffer2 body, PermissionOptionsData permission, bool useCurrentIds) {
   body.Clear();
-  body.AppendFormat("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? userId.GetText() : permission.r(), useCurrentIds ? itemId.GetText() : permission.b()});
-  body.AppendFormat("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.l() ? "true" : "false", permission.M() ? "true" : "false", permission.I() ? "true" : "false", permission.e() ? "true" : "false", permission.a() ? "true" : "false"});
-  body.AppendFormat(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.n() ? "true" : "false", permission.S() ? "true" : "false"});
+  body.AppendFormat("{\r\n\"Principal\":{\"Id\":\"%s\"},\r\n\"Id\":\"principalid=%s,itemid=%s\",\r\n", new object[] {useCurrentIds ? userId.GetText() : permission.GetUserId(), useCurrentIds ? userId.GetText() : permission.GetUserId(), useCurrentIds ? itemId.GetText() : permission.GetItemId()});
+  body.AppendFormat("\"CanUpload\":\"%s\",\r\n\"CanDownload\":\"%s\",\r\n\"CanView\":\"%s\",\r\n\"CanDelete\":\"%s\",\r\n\"CanManagePermissions\":\"%s\"", new object[] {permission.CanUpload() ? "true" : "false", permission.CanDownload() ? "true" : "false", permission.CanView() ? "true" : "false", permission.CanDelete() ? "true" : "false", permission.CanManagePermissions() ? "true" : "false"});
+  body.AppendFormat(",\r\n\"NotifyOnUpload\":\"%s\",\r\n\"NotifyOnDownload\":\"%s\"", new object[] {permission.NotifyOnUpload() ? "true" : "false", permission.NotifyOnDownload() ? "true" : "false"});
   // The message field is sent only while notification is on, even if a message has been set.
   if (notifyOnPermission) {
     body.Append(",\r\n\"Message\":\"");

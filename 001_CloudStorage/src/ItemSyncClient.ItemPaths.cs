@@ -13,25 +13,25 @@ namespace CloudStorage {
 		{
 			// Each field is read only when the response has that property, so absent properties
 			// leave the record unchanged.
-			if (await t(ItemId, "CreatorFirstName")) Record.x(GetResponseText());
-			if (await t(ItemId, "CreatorLastName")) Record.I(GetResponseText());
-			if (await t(ItemId, "CreationDate")) Record.M(GetResponseText());
-			if (await t(ItemId, "ItemID")) Record.K(GetResponseText());
-			if (await t(ItemId, "DisplayName")) Record.a(GetResponseText());
-			if (await t(ItemId, "Path")) Record.T(GetResponseText());
-			if (await t(ItemId, "ItemType")) Record.S(py(GetResponseText()));
-			if (await t(ItemId, "Size")) Record.n(GetResponseLong());
-			if (await t(ItemId, "ParentID")) Record.p(GetResponseText());
+			if (await t(ItemId, "CreatorFirstName")) Record.SetCreatorFirstName(GetResponseText());
+			if (await t(ItemId, "CreatorLastName")) Record.SetCreatorLastName(GetResponseText());
+			if (await t(ItemId, "CreationDate")) Record.SetCreationDate(GetResponseText());
+			if (await t(ItemId, "ItemID")) Record.SetId(GetResponseText());
+			if (await t(ItemId, "DisplayName")) Record.SetName(GetResponseText());
+			if (await t(ItemId, "Path")) Record.SetPath(GetResponseText());
+			if (await t(ItemId, "ItemType")) Record.SetItemType(py(GetResponseText()));
+			if (await t(ItemId, "Size")) Record.SetSize(GetResponseLong());
+			if (await t(ItemId, "ParentID")) Record.SetParentId(GetResponseText());
 		}
 
 		public async Task LoadContactPropertiesAsync(string ItemId, ContactFieldSink Record)
 		{
-			if (await t(ItemId, "Id")) Record.e(GetResponseText());
-			if (await t(ItemId, "FirstName")) Record.K(GetResponseText());
-			if (await t(ItemId, "LastName")) Record.H(GetResponseText());
-			if (await t(ItemId, "Company")) Record.v(GetResponseText());
-			if (await t(ItemId, "Email")) Record.p(GetResponseText());
-			if (await t(ItemId, "CreatedDate")) Record.r(GetResponseText());
+			if (await t(ItemId, "Id")) Record.SetId(GetResponseText());
+			if (await t(ItemId, "FirstName")) Record.SetFirstName(GetResponseText());
+			if (await t(ItemId, "LastName")) Record.SetLastName(GetResponseText());
+			if (await t(ItemId, "Company")) Record.SetCompany(GetResponseText());
+			if (await t(ItemId, "Email")) Record.SetEmail(GetResponseText());
+			if (await t(ItemId, "CreatedDate")) Record.SetCreationDate(GetResponseText());
 		}
 		
 		#endregion Methods 

@@ -143,7 +143,7 @@ namespace CloudStorage {
 			ItemDetailWriter item = new ItemDetailWriter();
 			await J(itemId, item);
 			items.Add(item);
-			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+			FireItemList(item.GetId(), item.W(), item.U(), item.GetPath(), item.GetCreatorFirstName(), item.GetItemType(), item.GetCreatorLastName(), item.GetCreationDate(), item.H(), item.C(), item.GetSize());
 		}
 
 		private async Task AddLinkAsync(string linkId, bool notify)
@@ -152,7 +152,7 @@ namespace CloudStorage {
 			await n(linkId, link);
 			links.Add(link);
 			// The link is always added to the list; the event fires only when notify is true.
-			if (notify) FireLinkList(link.J(), link.S(), link.x(), link.p(), link.q(), link.r(), link.n(), link.K(), link.v(), link.Y(), link.o());
+			if (notify) FireLinkList(link.GetId(), link.S(), link.GetUri(), link.GetShareType(), link.q(), link.r(), link.GetCreationDate(), link.K(), link.v(), link.GetTotalDownloads(), link.o());
 		}
 
 		private async Task AddUserAsync(string userId)
@@ -160,7 +160,7 @@ namespace CloudStorage {
 			ContactFieldSink user = new ContactFieldSink();
 			await f(userId, user);
 			userList.Add(user);
-			FireUserList(user.Y(), user.S(), user.J(), user.e(), user.o(), user.b());
+			FireUserList(user.GetId(), user.S(), user.J(), user.e(), user.o(), user.GetCreationDate());
 		}
 
 		private async Task AddPermissionAsync(string permissionId)
@@ -168,7 +168,7 @@ namespace CloudStorage {
 			PermissionOptionsData permission = new PermissionOptionsData();
 			await a(permissionId, permission);
 			esv.Add(permission);
-			FirePermissionList(permission.b(), permission.r(), permission.e(), permission.M(), permission.a(), permission.l(), permission.I(), permission.J(), permission.S(), permission.n());
+			FirePermissionList(permission.GetItemId(), permission.GetUserId(), permission.CanDelete(), permission.CanDownload(), permission.CanManagePermissions(), permission.CanUpload(), permission.CanView(), permission.IsOwner(), permission.NotifyOnDownload(), permission.NotifyOnUpload());
 		}
 
 		private async Task FetchItemAsync(string itemId)
@@ -176,7 +176,7 @@ namespace CloudStorage {
 			ItemDetailWriter item = new ItemDetailWriter();
 			await i(itemId, item);
 			items.Add(item);
-			FireItemList(item.r(), item.W(), item.U(), item.K(), item.p(), item.q(), item.J(), item.T(), item.H(), item.C(), item.S());
+			FireItemList(item.GetId(), item.W(), item.U(), item.GetPath(), item.GetCreatorFirstName(), item.GetItemType(), item.GetCreatorLastName(), item.GetCreationDate(), item.H(), item.C(), item.GetSize());
 		}
 		#endregion
 	}

@@ -15,25 +15,25 @@ namespace CloudStorage
       // Each field is set only when its lookup succeeds, so an entry missing from the response
       // leaves that field untouched.
       if (await t(itemId, "CreatorFirstName"))
-        item.x(GetResponseText());
+        item.SetCreatorFirstName(GetResponseText());
       if (await t(itemId, "CreatorLastName"))
-        item.I(GetResponseText());
+        item.SetCreatorLastName(GetResponseText());
       if (await t(itemId, "CreationDate"))
-        item.M(GetResponseText());
+        item.SetCreationDate(GetResponseText());
       if (await t(itemId, "Description"))
-        item.H(GetResponseText());
+        item.SetDescription(GetResponseText());
       if (await t(itemId, "ExpirationDate"))
-        item.C(GetResponseText());
+        item.SetExpirationDate(GetResponseText());
       if (await t(itemId, "id"))
-        item.K(GetResponseText());
+        item.SetId(GetResponseText());
       if (await t(itemId, "Name"))
-        item.a(GetResponseText());
+        item.SetName(GetResponseText());
       if (await t(itemId, "path"))
-        item.T(GetResponseText());
+        item.SetPath(GetResponseText());
       if (await t(itemId, "odata.type"))
-        item.S(ParseItemType(GetResponseText()));
+        item.SetItemType(ParseItemType(GetResponseText()));
       if (await t(itemId, "FileSizeBytes"))
-        item.n(GetResponseLong());
+        item.SetSize(GetResponseLong());
 
       // The parent Id is read under a key built from itemId followed by "Parent/", not directly
       // under itemId.
@@ -42,7 +42,7 @@ namespace CloudStorage
       parentPath.Append("Parent/");
 
       if (await t(parentPath.GetText(), "Id"))
-        item.p(GetResponseText());
+        item.SetParentId(GetResponseText());
     }
 
     /// <summary>
@@ -53,38 +53,38 @@ namespace CloudStorage
     private async Task SaveEntityAsync(string itemId, LinkOptionsData link)
     {
       if (await t(itemId, "Id"))
-        link.n(GetResponseText());
+        link.SetId(GetResponseText());
 
       if (await t(itemId, "Uri"))
-        link.XH(GetResponseText());
+        link.SetUri(GetResponseText());
 
       if (await t(itemId, "Title"))
-        link.J(GetResponseText());
+        link.SetTitle(GetResponseText());
 
       if (await t(itemId, "ShareType"))
-        link.Z(ParseRequestType(GetResponseText()));
+        link.SetShareType(ParseRequestType(GetResponseText()));
 
       if (await t(itemId, "ShareAccessLevel"))
-        link.H(ParseAccessLevel(GetResponseText()));
+        link.SetAccessLevel(ParseAccessLevel(GetResponseText()));
 
       if (await t(itemId, "CreationDate"))
-        link.q(GetResponseText());
+        link.SetCreationDate(GetResponseText());
 
       if (await t(itemId, "ExpirationDate"))
-        link.a(GetResponseText());
+        link.SetExpirationDate(GetResponseText());
 
       if (await t(itemId, "IsViewOnly"))
-        link.U(v());
+        link.SetViewOnly(v());
 
       if (await t(itemId, "MaxDownloads"))
-        link.e(GetResponseLong());
+        link.SetMaxDownloads(GetResponseLong());
 
       // This key is a nested path under itemId rather than a top-level entry.
       if (await t(itemId, "Settings/NotifyOnUse"))
-        link.T(v());
+        link.SetNotifyOnUse(v());
 
       if (await t(itemId, "TotalDownloads"))
-        link.K(GetResponseLong());
+        link.SetTotalDownloads(GetResponseLong());
     }
 
     /// <summary>
@@ -99,28 +99,28 @@ namespace CloudStorage
       TextBuffer2 valueBuilder = new TextBuffer2();
 
       if (await t(itemId, "CanUpload"))
-        permission.a(v());
+        permission.SetCanUpload(v());
 
       if (await t(itemId, "CanDownload"))
-        permission.e(v());
+        permission.SetCanDownload(v());
 
       if (await t(itemId, "CanView"))
-        permission.l(v());
+        permission.SetCanView(v());
 
       if (await t(itemId, "CanDelete"))
-        permission.v(v());
+        permission.SetCanDelete(v());
 
       if (await t(itemId, "CanManagePermissions"))
-        permission.M(v());
+        permission.SetCanManagePermissions(v());
 
       if (await t(itemId, "NotifyOnDownload"))
-        permission.J(v());
+        permission.SetNotifyOnDownload(v());
 
       if (await t(itemId, "NotifyOnUpload"))
-        permission.S(v());
+        permission.SetNotifyOnUpload(v());
 
       if (await t(itemId, "IsOwner"))
-        permission.I(v());
+        permission.SetIsOwner(v());
 
       // Unlike the flags above, name and value below are always assigned, whatever this call put
       // into idBuilder.
@@ -134,8 +134,8 @@ namespace CloudStorage
       valueBuilder.KeepRange(idBuilder.IndexOf('=') + 1, idBuilder.IndexOf(','));
       nameBuilder.RemoveStart(idBuilder.LastIndexOf('=') + 1);
 
-      permission.n(nameBuilder.GetText());
-      permission.b(valueBuilder.GetText());
+      permission.SetItemId(nameBuilder.GetText());
+      permission.SetUserId(valueBuilder.GetText());
     }
   }
 }

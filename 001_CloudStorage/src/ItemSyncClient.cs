@@ -132,10 +132,10 @@ namespace CloudStorage
 			fileSize = 0L;
 			iS(1);
 			this.LX("application/json");
-			shareSettings.C();
+			shareSettings.Clear();
 			permissionMessage.Clear();
-			sessionInfo.v();
-			requestOptions.C();
+			sessionInfo.Clear();
+			requestOptions.Clear();
 			subdomain.Clear();
 			shareItems.Clear();
 			shareLinks.Clear();
@@ -317,7 +317,7 @@ namespace CloudStorage
 			for (int ad = 0; ad < shareItems.Count; ad++)
 			{
 				ItemDetailWriter af = (ItemDetailWriter)shareItems[ad];
-				if (base.CompareNames(aa, af.r()) == 0)
+				if (base.CompareNames(aa, af.GetId()) == 0)
 				{
 					return af;
 				}
@@ -333,7 +333,7 @@ namespace CloudStorage
 			for (int ad = 0; ad < shareLinks.Count; ad++)
 			{
 				LinkOptionsData af = (LinkOptionsData)shareLinks[ad];
-				if (base.CompareNames(aa, af.J()) == 0)
+				if (base.CompareNames(aa, af.GetId()) == 0)
 				{
 					return af;
 				}

@@ -5,33 +5,33 @@ namespace CloudStorage {
 	/// J id, S title, x URI, p share type, q access level, r expiration, n creation date, K view only,
 	/// v max downloads, Y total downloads, o notify on use.</summary>
 	internal sealed partial class LinkOptionsData {
-		public void C() { Reset(); }
-		public void n(string value) { text1.Set(value); }
-		public string J() { return text1.GetText(); }
-		public void XH(string value) { text2.Set(value); }
-		public string x() { return text2.GetText(); }
-		public void J(string value) { text3.Set(value); }
+		public void Clear() { Reset(); }
+		public void SetId(string value) { text1.Set(value); }
+		public string GetId() { return text1.GetText(); }
+		public void SetUri(string value) { text2.Set(value); }
+		public string GetUri() { return text2.GetText(); }
+		public void SetTitle(string value) { text3.Set(value); }
 		public string S() { return text3.GetText(); }
 		public string GetTitle() { return text3.GetText(); }
-		public void q(string value) { text4.Set(value); }
-		public string n() { return text4.GetText(); }
-		public void a(string value) { text5.Set(value); }
+		public void SetCreationDate(string value) { text4.Set(value); }
+		public string GetCreationDate() { return text4.GetText(); }
+		public void SetExpirationDate(string value) { text5.Set(value); }
 		public string r() { return text5.GetText(); }
 		public string GetExpirationDate() { return text5.GetText(); }
-		public void H(int value) { int1 = value; }
+		public void SetAccessLevel(int value) { int1 = value; }
 		public int q() { return int1; }
 		public int GetAccessLevel() { return int1; }
-		public void e(long value) { int2 = (int)value; }
+		public void SetMaxDownloads(long value) { int2 = (int)value; }
 		public int v() { return int2; }
 		public int GetMaxDownloads() { return int2; }
-		public void K(long value) { int3 = (int)value; }
-		public int Y() { return int3; }
-		public void Z(int value) { int4 = value; }
-		public int p() { return int4; }
-		public void U(bool value) { flag1 = value; }
+		public void SetTotalDownloads(long value) { int3 = (int)value; }
+		public int GetTotalDownloads() { return int3; }
+		public void SetShareType(int value) { int4 = value; }
+		public int GetShareType() { return int4; }
+		public void SetViewOnly(bool value) { flag1 = value; }
 		public bool K() { return flag1; }
 		public bool IsViewOnly() { return flag1; }
-		public void T(bool value) { flag2 = value; }
+		public void SetNotifyOnUse(bool value) { flag2 = value; }
 		public bool o() { return flag2; }
 		public bool NotifyOnUse() { return flag2; }
 	}

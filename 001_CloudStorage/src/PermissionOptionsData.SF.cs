@@ -5,26 +5,26 @@ namespace CloudStorage {
 	/// reads them); getters as BuildPermissionBody writes them: r user, b item, l upload, M download, I view,
 	/// e delete, a manage, n notify on upload, S notify on download, J is owner.</summary>
 	internal sealed partial class PermissionOptionsData {
-		public void v() { Reset(); }
-		public void b(string value) { text1.Set(value); }
-		public string r() { return text1.GetText(); }
-		public void n(string value) { text2.Set(value); }
-		public string b() { return text2.GetText(); }
-		public void a(bool value) { flag1 = value; }
-		public bool l() { return flag1; }
-		public void e(bool value) { flag2 = value; }
-		public bool M() { return flag2; }
-		public void v(bool value) { flag3 = value; }
-		public bool e() { return flag3; }
-		public void M(bool value) { flag4 = value; }
-		public bool a() { return flag4; }
-		public void l(bool value) { flag5 = value; }
-		public bool I() { return flag5; }
-		public void S(bool value) { flag6 = value; }
-		public bool n() { return flag6; }
-		public void J(bool value) { flag7 = value; }
-		public bool S() { return flag7; }
-		public void I(bool value) { flag8 = value; }
-		public bool J() { return flag8; }
+		public void Clear() { Reset(); }
+		public void SetUserId(string value) { text1.Set(value); }
+		public string GetUserId() { return text1.GetText(); }
+		public void SetItemId(string value) { text2.Set(value); }
+		public string GetItemId() { return text2.GetText(); }
+		public void SetCanUpload(bool value) { flag1 = value; }
+		public bool CanUpload() { return flag1; }
+		public void SetCanDownload(bool value) { flag2 = value; }
+		public bool CanDownload() { return flag2; }
+		public void SetCanDelete(bool value) { flag3 = value; }
+		public bool CanDelete() { return flag3; }
+		public void SetCanManagePermissions(bool value) { flag4 = value; }
+		public bool CanManagePermissions() { return flag4; }
+		public void SetCanView(bool value) { flag5 = value; }
+		public bool CanView() { return flag5; }
+		public void SetNotifyOnUpload(bool value) { flag6 = value; }
+		public bool NotifyOnUpload() { return flag6; }
+		public void SetNotifyOnDownload(bool value) { flag7 = value; }
+		public bool NotifyOnDownload() { return flag7; }
+		public void SetIsOwner(bool value) { flag8 = value; }
+		public bool IsOwner() { return flag8; }
 	}
 }

@@ -7,18 +7,18 @@ namespace nsoftware.async.CloudStorage {
 		internal readonly ItemDetailWriter item;
 		internal ShareFileItem(ItemDetailWriter item) { this.item = item; }
 		public ShareFileItem() : this(new ItemDetailWriter()) { }
-		public string Id { get { return item.r(); } set { item.K(value); } }
-		public string Name { get { return item.W(); } set { item.a(value); } }
-		public string ParentId { get { return item.U(); } set { item.p(value); } }
-		public string Path { get { return item.K(); } }
-		public string Description { get { return item.H(); } set { item.H(value); } }
-		public string ExpirationDate { get { return item.C(); } set { item.C(value); } }
-		public string CreationDate { get { return item.T(); } }
-		public string CreatorFirstName { get { return item.p(); } }
-		public string CreatorLastName { get { return item.J(); } }
+		public string Id { get { return item.GetId(); } set { item.SetId(value); } }
+		public string Name { get { return item.W(); } set { item.SetName(value); } }
+		public string ParentId { get { return item.U(); } set { item.SetParentId(value); } }
+		public string Path { get { return item.GetPath(); } }
+		public string Description { get { return item.H(); } set { item.SetDescription(value); } }
+		public string ExpirationDate { get { return item.C(); } set { item.SetExpirationDate(value); } }
+		public string CreationDate { get { return item.GetCreationDate(); } }
+		public string CreatorFirstName { get { return item.GetCreatorFirstName(); } }
+		public string CreatorLastName { get { return item.GetCreatorLastName(); } }
 		/// <summary>0 file, 1 folder, 2 link, 3 note, 4 symbolic link.</summary>
-		public int ItemType { get { return item.q(); } }
-		public long Size { get { return item.S(); } }
+		public int ItemType { get { return item.GetItemType(); } }
+		public long Size { get { return item.GetSize(); } }
 	}
 
 	public class ShareFileItemList : Collection<ShareFileItem> {
@@ -32,20 +32,20 @@ namespace nsoftware.async.CloudStorage {
 		internal ShareFileLink(LinkOptionsData item) { this.item = item; }
 		public ShareFileLink() : this(new LinkOptionsData()) { }
 		internal LinkOptionsData Unwrap() { return item; }
-		public string Id { get { return item.J(); } }
-		public string Uri { get { return item.x(); } }
-		public string Title { get { return item.S(); } set { item.J(value); } }
-		public string CreationDate { get { return item.n(); } }
-		public string ExpirationDate { get { return item.r(); } set { item.a(value); } }
+		public string Id { get { return item.GetId(); } }
+		public string Uri { get { return item.GetUri(); } }
+		public string Title { get { return item.S(); } set { item.SetTitle(value); } }
+		public string CreationDate { get { return item.GetCreationDate(); } }
+		public string ExpirationDate { get { return item.r(); } set { item.SetExpirationDate(value); } }
 		/// <summary>0 Anonymous, 1 RequireUserInfo, 2 RequireLoginEmployeesAndClients, 3 RequireLoginEmployeesOnly.</summary>
-		public int AccessLevel { get { return item.q(); } set { item.H(value); } }
+		public int AccessLevel { get { return item.q(); } set { item.SetAccessLevel(value); } }
 		/// <summary>-1: no limit.</summary>
-		public int MaxDownloads { get { return item.v(); } set { item.e(value); } }
-		public int TotalDownloads { get { return item.Y(); } }
+		public int MaxDownloads { get { return item.v(); } set { item.SetMaxDownloads(value); } }
+		public int TotalDownloads { get { return item.GetTotalDownloads(); } }
 		/// <summary>0 send, 1 request.</summary>
-		public int ShareType { get { return item.p(); } set { item.Z(value); } }
-		public bool ViewOnly { get { return item.K(); } set { item.U(value); } }
-		public bool NotifyOnUse { get { return item.o(); } set { item.T(value); } }
+		public int ShareType { get { return item.GetShareType(); } set { item.SetShareType(value); } }
+		public bool ViewOnly { get { return item.K(); } set { item.SetViewOnly(value); } }
+		public bool NotifyOnUse { get { return item.o(); } set { item.SetNotifyOnUse(value); } }
 	}
 
 	public class ShareFileLinkList : Collection<ShareFileLink> {
@@ -59,16 +59,16 @@ namespace nsoftware.async.CloudStorage {
 		internal ShareFilePermission(PermissionOptionsData item) { this.item = item; }
 		public ShareFilePermission() : this(new PermissionOptionsData()) { }
 		internal PermissionOptionsData Unwrap() { return item; }
-		public string UserId { get { return item.r(); } set { item.b(value); } }
-		public string ItemId { get { return item.b(); } set { item.n(value); } }
-		public bool CanUpload { get { return item.l(); } set { item.a(value); } }
-		public bool CanDownload { get { return item.M(); } set { item.e(value); } }
-		public bool CanView { get { return item.I(); } set { item.l(value); } }
-		public bool CanDelete { get { return item.e(); } set { item.v(value); } }
-		public bool CanManagePermissions { get { return item.a(); } set { item.M(value); } }
-		public bool NotifyOnUpload { get { return item.n(); } set { item.S(value); } }
-		public bool NotifyOnDownload { get { return item.S(); } set { item.J(value); } }
-		public bool IsOwner { get { return item.J(); } }
+		public string UserId { get { return item.GetUserId(); } set { item.SetUserId(value); } }
+		public string ItemId { get { return item.GetItemId(); } set { item.SetItemId(value); } }
+		public bool CanUpload { get { return item.CanUpload(); } set { item.SetCanUpload(value); } }
+		public bool CanDownload { get { return item.CanDownload(); } set { item.SetCanDownload(value); } }
+		public bool CanView { get { return item.CanView(); } set { item.SetCanView(value); } }
+		public bool CanDelete { get { return item.CanDelete(); } set { item.SetCanDelete(value); } }
+		public bool CanManagePermissions { get { return item.CanManagePermissions(); } set { item.SetCanManagePermissions(value); } }
+		public bool NotifyOnUpload { get { return item.NotifyOnUpload(); } set { item.SetNotifyOnUpload(value); } }
+		public bool NotifyOnDownload { get { return item.NotifyOnDownload(); } set { item.SetNotifyOnDownload(value); } }
+		public bool IsOwner { get { return item.IsOwner(); } }
 	}
 
 	public class ShareFilePermissionList : Collection<ShareFilePermission> {
