@@ -60,13 +60,13 @@ namespace CloudStorage
 						awaiter.GetResult();
 						// Any nonzero pf() stops the download with error 607 before any transfer
 						// starts. Only items reporting zero reach cQ.
-						if (this.item.pf() != 0)
+						if (this.item.ItemType() != 0)
 						{
 							throw new ApiException(607, "The currently selected resource is a folder and cannot be downloaded.");
 						}
 						// pe() from the looked-up item is handed to cQ. The item must already be
 						// resolved by X here, or the value would be empty.
-						awaiter = this.owner.DownloadContentAsync(this.item.pe()).GetAwaiter();
+						awaiter = this.owner.DownloadContentAsync(this.item.Size()).GetAwaiter();
 						if (!awaiter.IsCompleted)
 						{
 							this.State = (num = 1);
@@ -271,7 +271,7 @@ namespace CloudStorage
 					// this item.
 					this.owner.ds();
 					this.owner.Gm(this.item);
-					this.owner.FireResourceList(this.item.g(), this.item.pp(), this.item.pd(), this.item.I(), this.item.pf(), this.item.W(), this.item.pJ(), this.item.pe(), this.item.K(), this.item.U());
+					this.owner.FireResourceList(this.item.Id(), this.item.Name(), this.item.Path(), this.item.Description(), this.item.ItemType(), this.item.Created(), this.item.Modified(), this.item.Size(), this.item.ETag(), this.item.Deleted());
 				}
 				catch (Exception exception)
 				{
@@ -1112,7 +1112,7 @@ namespace CloudStorage
 					}
 					// The pf() test runs only on the first pass. On resume, num alone keeps the
 					// machine in this branch.
-					if (num == 1 || num == 2 || this.item.pf() == 0)
+					if (num == 1 || num == 2 || this.item.ItemType() == 0)
 					{
 						if (num == 2)
 						{

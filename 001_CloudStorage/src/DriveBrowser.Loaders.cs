@@ -224,7 +224,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
         requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
         await ReadItemAsync(requestBuilder.GetText(), item);
         Gm(item);
-        FireResourceList(item.g(), item.pp(), item.pd(), item.I(), item.pf(), item.W(), item.pJ(), item.pe(), item.K(), item.U());
+        FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());
         item = null;
       }
     }

@@ -77,8 +77,8 @@ namespace CloudStorage {
 					// one tried is 0.
 					for (loopIndex = 2; loopIndex >= 0; loopIndex--)
 					{
-						Sink.W(loopIndex);
-						if (((CharsetHolder)Owner).GetLength(Sink.r()) > 0)
+						Sink.SelectHash(loopIndex);
+						if (((CharsetHolder)Owner).GetLength(Sink.Hash()) > 0)
 							break;
 					}
 				}
@@ -107,79 +107,79 @@ namespace CloudStorage {
 					case 0:
 						hasChildCount = found;
 						if (hasChildCount)
-							Sink.U(Owner.GetResponseInt());
+							Sink.SetChildCount(Owner.GetResponseInt());
 						break;
 					case 1:
 						hasCreatedTime = found;
 						if (hasCreatedTime)
-							Sink.b(((ClientBase)Owner).GetResponseText());
+							Sink.SetFileSystemCreated(((ClientBase)Owner).GetResponseText());
 						break;
 					case 2:
 						hasFolder = found;
 						if (hasFolder)
-							Sink.T(((ClientBase)Owner).GetResponseText());
+							Sink.SetFileSystemModified(((ClientBase)Owner).GetResponseText());
 						break;
 					case 3:
 						hasCrc32 = found;
 						if (hasCrc32)
-							Sink.l(((ClientBase)Owner).GetResponseText());
+							Sink.SetCrc32(((ClientBase)Owner).GetResponseText());
 						break;
 					case 4:
 						hasCreated = found;
 						if (hasCreated)
-							Sink.r(((ClientBase)Owner).GetResponseText());
+							Sink.SetCreated(((ClientBase)Owner).GetResponseText());
 						// Step 5 writes through this saved reference and then clears it, so step 4
 						// must always run before step 5.
 						sharedItem = Sink;
 						break;
 					case 5:
 						hasSearch = found;
-						sharedItem.v(hasSearch);
+						sharedItem.SetDeleted(hasSearch);
 						sharedItem = null;
 						break;
 					case 6:
 						hasChildren = found;
 						if (hasChildren)
-							Sink.I(((ClientBase)Owner).GetResponseText());
+							Sink.SetDescription(((ClientBase)Owner).GetResponseText());
 						break;
 					case 7:
 						hasDeleted = found;
 						if (hasDeleted)
-							Sink.a(((ClientBase)Owner).GetResponseText());
+							Sink.SetDriveId(((ClientBase)Owner).GetResponseText());
 						break;
 					case 8:
 						hasETag = found;
 						if (hasETag)
-							Sink.x(((ClientBase)Owner).GetResponseText());
+							Sink.SetETag(((ClientBase)Owner).GetResponseText());
 						break;
 					case 9:
 						hasId = found;
 						if (hasId)
-							Sink.H(((ClientBase)Owner).GetResponseText());
+							Sink.SetId(((ClientBase)Owner).GetResponseText());
 						break;
 					case 10:
 						hasMimeType = found;
 						if (hasMimeType)
-							Sink.K(((ClientBase)Owner).GetResponseText());
+							Sink.SetMimeType(((ClientBase)Owner).GetResponseText());
 						break;
 					case 11:
 						hasLastModified = found;
 						if (hasLastModified)
-							Sink.Y(((ClientBase)Owner).GetResponseText());
+							Sink.SetModified(((ClientBase)Owner).GetResponseText());
 						break;
 					case 12:
 						hasDescription = found;
 						if (hasDescription)
-							Sink.J(((ClientBase)Owner).GetResponseText());
+							Sink.SetName(((ClientBase)Owner).GetResponseText());
 						break;
 					case 13:
 						hasId2 = found;
 						if (hasId2)
-							Sink.S(((ClientBase)Owner).GetResponseText());
+							Sink.SetParentId(((ClientBase)Owner).GetResponseText());
 						// Clears the combined path before step 14, so an item without a parent
 						// path ends up with an empty value and never keeps one left over from an
 						// earlier item.
-						Sink.NU("");
+						Sink.SetPath("");
 						break;
 					case 14:
 						hasParentPath = found;
@@ -188,31 +188,31 @@ namespace CloudStorage {
 							pathBuilder.Set(((ClientBase)Owner).GetResponseText());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
-							Sink.Z(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
+							Sink.SetParentPath(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
 							if (pathBuilder.Length() > 0)
 							{
 								// Joins the parent value and the name as "parent/name" only when
 								// the trimmed parent path is non-empty, so items at the top level
 								// keep the empty value set in step 13.
-								pathBuilder.Format("%s/%s", new object[] { Sink.pq(), Sink.pp() });
-								Sink.NU(pathBuilder.GetText());
+								pathBuilder.Format("%s/%s", new object[] { Sink.ParentPath(), Sink.Name() });
+								Sink.SetPath(pathBuilder.GetText());
 							}
 						}
 						break;
 					case 15:
 						hasParent = found;
 						if (hasParent)
-							Sink.NN(((ClientBase)Owner).GetResponseText());
+							Sink.SetQuickXor(((ClientBase)Owner).GetResponseText());
 						break;
 					case 16:
 						hasDrive = found;
 						if (hasDrive)
-							Sink.Nb(((ClientBase)Owner).GetResponseText());
+							Sink.SetSha1(((ClientBase)Owner).GetResponseText());
 						break;
 					case 17:
 						hasSize = found;
 						if (hasSize)
-							Sink.Nd(Owner.GetResponseLong());
+							Sink.SetSize(Owner.GetResponseLong());
 						// Step 18 depends on this reference, so step 17 must run first. The
 						// "/file" lookup passes 0 to NT when the key is present and 1 when it is
 						// absent.
@@ -220,13 +220,13 @@ namespace CloudStorage {
 						break;
 					case 18:
 						hasRemote = found;
-						fileSink.NT(hasRemote ? 0 : 1);
+						fileSink.SetItemType(hasRemote ? 0 : 1);
 						fileSink = null;
 						break;
 					case 19:
 						hasCreated2 = found;
 						if (hasCreated2)
-							Sink.Nl(((ClientBase)Owner).GetResponseText());
+							Sink.SetWebUrl(((ClientBase)Owner).GetResponseText());
 						break;
 				}
 			}
@@ -306,12 +306,12 @@ namespace CloudStorage {
 					headerBuffer.Append("\r\n");
 				// When the session is not an overwrite and the item has a non-empty K value, that
 				// value is sent as If-Match, so the request only applies to the expected version.
-				if (!isOverwrite && ((CharsetHolder)Owner).GetLength(Sink.K()) > 0)
-					headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Sink.K() });
+				if (!isOverwrite && ((CharsetHolder)Owner).GetLength(Sink.ETag()) > 0)
+					headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Sink.ETag() });
 				if (isOverwrite)
-					Owner.X("createUploadSession", Sink.pp(), requestBuffer);
+					Owner.X("createUploadSession", Sink.Name(), requestBuffer);
 				else
-					Owner.H("createUploadSession", "", Sink.pd(), requestBuffer);
+					Owner.H("createUploadSession", "", Sink.Path(), requestBuffer);
 				Owner.Ij();
 				((ClientBase)Owner).K();
 				await Owner.JsonBody.BeginObjectAsync();
@@ -322,7 +322,7 @@ namespace CloudStorage {
 				await Owner.JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", isOverwrite ? Owner.conflictBehavior.GetText() : "replace", 2);
 				if (isOverwrite)
 				{
-					await Owner.JsonBody.WritePropertyAsync("name", Sink.pp(), 2);
+					await Owner.JsonBody.WritePropertyAsync("name", Sink.Name(), 2);
 					// The fileSystemInfo block is written only when at least one of the two
 					// timestamps is set.
 					if (Owner.fileSystemCreated.Length() > 0 || Owner.fileSystemModified.Length() > 0)

@@ -21,7 +21,7 @@ namespace CloudStorage {
             long byteCount = GetUploadSize(chunk);
             // Nothing is sent when pf() is nonzero, or when the content is empty and this is not a
             // new upload.
-            if (Item.pf() == 0 && (byteCount != 0 || IsNewUpload)) {
+            if (Item.ItemType() == 0 && (byteCount != 0 || IsNewUpload)) {
                 // Encrypted content is written to a temporary file first, so the size sent must be
                 // re-read from that file rather than taken from the source.
                 if ((byteCount > 0 || UploadStream != null) && IsEncryptionConfigured()) {
@@ -44,7 +44,7 @@ namespace CloudStorage {
                     // upload session.
                     if (byteCount == 0) {
                         TextBuffer2 contentBuffer = new TextBuffer2();
-                        X("content", Item.pp(), contentBuffer);
+                        X("content", Item.Name(), contentBuffer);
                         Ij();
                         AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
                         LX("application/octet-stream");
@@ -95,17 +95,17 @@ namespace CloudStorage {
             if (headerBuffer.Length() > 0 && !headerBuffer.EndsWith("\r\n"))
                headerBuffer.Append("\r\n");
             // The If-Match header is added only when the item carries a non-empty value for it.
-            if (GetLength(Item.K()) > 0)
-                headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.K() });
-            H("", Item.g(), Item.pd(), responseBuffer);
+            if (GetLength(Item.ETag()) > 0)
+                headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.ETag() });
+            H("", Item.Id(), Item.Path(), responseBuffer);
             Ij();
             ((ClientBase)this).K();
             await JsonBody.BeginObjectAsync();
 
             await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
-            await JsonBody.WritePropertyAsync("name", Item.pp(), 2);
-            await ((ClientBase)this).f("description", Item.I(), 2);
-            pathBuffer.Set(Item.pC());
+            await JsonBody.WritePropertyAsync("name", Item.Name(), 2);
+            await ((ClientBase)this).f("description", Item.Description(), 2);
+            pathBuffer.Set(Item.ParentId());
             await ResolveRootIdAsync(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
             // "/drive/root:" path reference.
@@ -117,9 +117,9 @@ namespace CloudStorage {
                 await JsonBody.EndObjectAsync();
                 
             }
-            else if (GetLength(Item.pq()) > 0) {
+            else if (GetLength(Item.ParentPath()) > 0) {
                 pathBuffer.Set("/drive/root:");
-                pathBuffer.Append(Item.pq());
+                pathBuffer.Append(Item.ParentPath());
                 await JsonBody.WriteNameAsync("parentReference");
                 await JsonBody.BeginObjectAsync();
                 await JsonBody.WritePropertyAsync("path", pathBuffer.GetText(), 2);
@@ -147,9 +147,9 @@ namespace CloudStorage {
             }
             // The item's timestamps are updated only after the request succeeds.
             if (fileSystemCreated.Length() > 0)
-                Item.b(fileSystemCreated.GetText());
+                Item.SetFileSystemCreated(fileSystemCreated.GetText());
             if (fileSystemModified.Length() > 0)
-                Item.T(fileSystemModified.GetText());
+                Item.SetFileSystemModified(fileSystemModified.GetText());
         }
 
         async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {

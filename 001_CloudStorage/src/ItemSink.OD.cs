@@ -8,28 +8,28 @@ namespace CloudStorage {
 	/// (client id slot) and QuickXor (SHA-512 slot), chosen by the hash algorithm; timestamp is the size, key size the
 	/// type (0 file, 1 folder), iterations the child count and the salt flag the deleted mark.</summary>
 	internal partial class ItemSink {
-		public void H(string v) { SetIssuer(v); } public string g() { return GetIssuer(); }
-		public void J(string v) { SetCertificate(v); } public string pp() { return GetCertificate(); }
-		public void NU(string v) { SetSubject(v); } public string pd() { return GetSubject(); }
-		public void Z(string v) { SetNonce(v); } public string pq() { return GetNonce(); }
-		public void S(string v) { SetUserName(v); } public string pC() { return GetUserName(); }
-		public void a(string v) { SetPassword(v); }
-		public void I(string v) { SetScope(v); } public string I() { return GetScope(); }
-		public void r(string v) { SetRedirectUri(v); } public string W() { return GetRedirectUri(); }
-		public void Y(string v) { SetAudience(v); } public string pJ() { return GetAudience(); }
-		public void b(string v) { SetSignature(v); }
-		public void T(string v) { SetPublicKey(v); }
-		public void x(string v) { SetPrivateKey(v); } public string K() { return GetPrivateKey(); }
-		public void K(string v) { SetSalt(v); }
-		public void Nl(string v) { SetClientSecret(v); }
-		public void l(string v) { SetSha256Hash(v); }
-		public void Nb(string v) { SetClientId(v); }
-		public void NN(string v) { SetSha512Hash(v); }
+		public void SetId(string v) { SetIssuer(v); } public string Id() { return GetIssuer(); }
+		public void SetName(string v) { SetCertificate(v); } public string Name() { return GetCertificate(); }
+		public void SetPath(string v) { SetSubject(v); } public string Path() { return GetSubject(); }
+		public void SetParentPath(string v) { SetNonce(v); } public string ParentPath() { return GetNonce(); }
+		public void SetParentId(string v) { SetUserName(v); } public string ParentId() { return GetUserName(); }
+		public void SetDriveId(string v) { SetPassword(v); }
+		public void SetDescription(string v) { SetScope(v); } public string Description() { return GetScope(); }
+		public void SetCreated(string v) { SetRedirectUri(v); } public string Created() { return GetRedirectUri(); }
+		public void SetModified(string v) { SetAudience(v); } public string Modified() { return GetAudience(); }
+		public void SetFileSystemCreated(string v) { SetSignature(v); }
+		public void SetFileSystemModified(string v) { SetPublicKey(v); }
+		public void SetETag(string v) { SetPrivateKey(v); } public string ETag() { return GetPrivateKey(); }
+		public void SetMimeType(string v) { SetSalt(v); }
+		public void SetWebUrl(string v) { SetClientSecret(v); }
+		public void SetCrc32(string v) { SetSha256Hash(v); }
+		public void SetSha1(string v) { SetClientId(v); }
+		public void SetQuickXor(string v) { SetSha512Hash(v); }
 		/// <summary>Chooses the hash r() gives: 0 CRC32, 1 SHA-1, 2 QuickXor.</summary>
-		public void W(int v) { SetHashAlgorithm(v); } public string r() { return GetHashValue(); }
-		public void Nd(long v) { SetTimestamp(v); } public long pe() { return GetTimestamp(); }
-		public void NT(int v) { SetKeySize(v); } public int pf() { return GetKeySize(); }
-		public void U(int v) { SetIterations(v); }
-		public void v(bool v) { SetUseSalt(v); } public bool U() { return IsUseSalt(); }
+		public void SelectHash(int v) { SetHashAlgorithm(v); } public string Hash() { return GetHashValue(); }
+		public void SetSize(long v) { SetTimestamp(v); } public long Size() { return GetTimestamp(); }
+		public void SetItemType(int v) { SetKeySize(v); } public int ItemType() { return GetKeySize(); }
+		public void SetChildCount(int v) { SetIterations(v); }
+		public void SetDeleted(bool v) { SetUseSalt(v); } public bool Deleted() { return IsUseSalt(); }
 	}
 }
