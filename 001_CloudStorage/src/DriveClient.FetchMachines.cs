@@ -165,7 +165,7 @@ namespace CloudStorage{
 						// The record is stored before the event fires, so handlers already find it
 						// in the list.
 						Owner.resources.Add(Record);
-						Owner.FireResourceList(Record.GetToken(), Record.W(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.a(), Record.GetPosition(), Record.IsDone());
+						Owner.FireResourceList(Record.GetToken(), Record.Name(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.Md5Checksum(), Record.GetPosition(), Record.IsDone());
 						// Drops the reference so a finished item is not held until the next one
 						// arrives.
 						Record = null;
@@ -349,7 +349,7 @@ namespace CloudStorage{
 						{
 							Owner.resources.Add(Record);
 						}
-						Owner.FireResourceList(Record.GetToken(), Record.W(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.a(), Record.GetPosition(), Record.IsDone());
+						Owner.FireResourceList(Record.GetToken(), Record.Name(), Record.GetHeader(), Record.GetMethod(), Record.GetRetryCount(), Record.GetExtra(), Record.GetUrl(), Record.Md5Checksum(), Record.GetPosition(), Record.IsDone());
 						Record = null;
 						Index++;
 					}

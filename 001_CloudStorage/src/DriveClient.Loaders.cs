@@ -62,38 +62,38 @@ namespace CloudStorage
 			await SendRequest("/drive/v3/about", 1, "");
 			// Each value below is set only if present in the response, so missing properties keep
 			// whatever this call leaves.
-			about.K();
+			about.Clear();
 			if (await TrySelectAsync("/json/canCreateDrives"))
 			{
-				about.p(v());
+				about.SetCanCreateDrives(v());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usageInDrive"))
 			{
-				about.v(GetResponseLong());
+				about.SetUsageInDrive(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/user/emailAddress"))
 			{
-				about.a(GetResponseText());
+				about.SetEmailAddress(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/user/displayName"))
 			{
-				about.q(GetResponseText());
+				about.SetDisplayName(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/user/permissionId"))
 			{
-				about.l(GetResponseText());
+				about.SetPermissionId(GetResponseText());
 			}
 			if (await TrySelectAsync("/json/storageQuota/limit"))
 			{
-				about.D(GetResponseLong());
+				about.SetStorageLimit(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usage"))
 			{
-				about.U(GetResponseLong());
+				about.SetStorageUsage(GetResponseLong());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usageInDriveTrash"))
 			{
-				about.o(GetResponseLong());
+				about.SetUsageInDriveTrash(GetResponseLong());
 			}
 		}
 
@@ -139,7 +139,7 @@ namespace CloudStorage
 				{
 					UploadRequest resultFile = (UploadRequest)files[i];
 					resources.Add(resultFile);
-					FireResourceList(resultFile.GetToken(), resultFile.W(), resultFile.GetHeader(), resultFile.GetMethod(), resultFile.GetRetryCount(), resultFile.GetExtra(), resultFile.GetUrl(), resultFile.a(), resultFile.GetPosition(), resultFile.IsDone());
+					FireResourceList(resultFile.GetToken(), resultFile.Name(), resultFile.GetHeader(), resultFile.GetMethod(), resultFile.GetRetryCount(), resultFile.GetExtra(), resultFile.GetUrl(), resultFile.Md5Checksum(), resultFile.GetPosition(), resultFile.IsDone());
 				}
 			}
 			finally
@@ -189,7 +189,7 @@ namespace CloudStorage
 			permissionList.Clear();
 			b("");
 			permissionList.Add(permission);
-			FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
+			FirePermissionList(permission.PermissionId(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
 		}
 
 		public async Task LoadParents(string resourceId)

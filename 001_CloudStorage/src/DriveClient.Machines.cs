@@ -300,8 +300,8 @@ namespace CloudStorage {
 				if (c.GetLength(e) > 0) c.SetLocalFile(e);
 				UploadRequest info = new UploadRequest();
 				await c.FetchFileMetadata(eet, "id,mimeType,name,size", info);
-				if (info.e().StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
-					await c.ValidateAccountAsync(eet, info.e());
+				if (info.MimeType().StartsWith("application/vnd.google-apps.", StringComparison.Ordinal)) {
+					await c.ValidateAccountAsync(eet, info.MimeType());
 				} else {
 					c.SetQueryParameter("alt", "media");
 					await c.SetFileSizeAsync("/drive/v3/files/" + Uri.EscapeDataString(eet), info.GetPosition());
@@ -1326,7 +1326,7 @@ namespace CloudStorage {
 				c.ResetJsonWriter();
 				c.RequestJson.StartObject(null);
 				await c.f("name", MimeType, 2);
-				await c.f("mimeType", c.GetLength(File.e()) > 0 ? File.e() : c.mimeType.GetText(), 2);
+				await c.f("mimeType", c.GetLength(File.MimeType()) > 0 ? File.MimeType() : c.mimeType.GetText(), 2);
 				await c.f("description", File.GetMethod(), 2);
 				if (!Trashed && c.GetLength(FileName) > 0) {
 					StringList2 parents = new StringList2();
@@ -1784,7 +1784,7 @@ namespace CloudStorage {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);
 					c.permissionList.Add(permission);
-					c.FirePermissionList(permission.e(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
+					c.FirePermissionList(permission.PermissionId(), permission.GetWidth(), permission.GetHeight(), permission.GetFooter(), permission.GetCaption(), permission.GetEnabled());
 				}
 			}
 

@@ -31,7 +31,7 @@ namespace CloudStorage {
 		      record.SetSecret(GetResponseText());
 		      // The MIME type is compared with the Drive folder type; a result of 0 (a match)
 		      // stores 1, and anything else stores 0.
-		      record.SetRetryCount(CompareNames(record.e(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
+		      record.SetRetryCount(CompareNames(record.MimeType(), "application/vnd.google-apps.folder") == 0 ? 1 : 0);
 		    }
 		    if (await TrySelectAsync(path, "/modifiedTime")) {
 		      record.SetRegion(GetResponseText());

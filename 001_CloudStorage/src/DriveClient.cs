@@ -1001,8 +1001,8 @@ namespace CloudStorage
 		{
 			TextBuffer2 sourceType = new TextBuffer2();
 			TextBuffer2 exportType = new TextBuffer2();
-			target.Set(entry.W());
-			sourceType.Set(entry.e());
+			target.Set(entry.Name());
+			sourceType.Set(entry.MimeType());
 			if (target.Length() > 0 && sourceType.Length() > 0)
 			{
 				ResolveExportMimeType(sourceType, exportType);

@@ -3,11 +3,11 @@
 namespace CloudStorage {
 	internal sealed partial class UploadRequest {
 		/// <summary>The name.</summary>
-		public string W() { return GetBucket(); }
+		public string Name() { return GetBucket(); }
 		/// <summary>The md5Checksum.</summary>
-		public string a() { return GetKey(); }
+		public string Md5Checksum() { return GetKey(); }
 		/// <summary>The mimeType.</summary>
-		public string e() { return GetSecret(); }
+		public string MimeType() { return GetSecret(); }
 		/// <summary>The name, as the title of an upload.</summary>
 		public string GetTitle() { return GetBucket(); }
 		/// <summary>The parents (comma separated), the folder of an upload.</summary>
@@ -16,20 +16,20 @@ namespace CloudStorage {
 
 	internal sealed partial class UploadWindow {
 		/// <summary>The permission id.</summary>
-		public string e() { return GetNotes(); }
+		public string PermissionId() { return GetNotes(); }
 	}
 
 	/// <summary>As the About record: locked canCreateDrives, offset usageInDrive, owner the user's emailAddress, name
 	/// the displayName, key the permissionId, limit/length/cursor the storage limit, usage and usageInDriveTrash.</summary>
 	internal sealed partial class FileLock {
-		public void K() { Reset(); }
-		public void p(bool value) { SetLocked(value); }
-		public void v(long value) { SetOffset(value); }
-		public void a(string value) { SetOwner(value); }
-		public void q(string value) { SetName(value); }
-		public void l(string value) { SetKey(value); }
-		public void D(long value) { SetLimit(value); }
-		public void U(long value) { SetLength(value); }
-		public void o(long value) { SetCursor(value); }
+		public void Clear() { Reset(); }
+		public void SetCanCreateDrives(bool value) { SetLocked(value); }
+		public void SetUsageInDrive(long value) { SetOffset(value); }
+		public void SetEmailAddress(string value) { SetOwner(value); }
+		public void SetDisplayName(string value) { SetName(value); }
+		public void SetPermissionId(string value) { SetKey(value); }
+		public void SetStorageLimit(long value) { SetLimit(value); }
+		public void SetStorageUsage(long value) { SetLength(value); }
+		public void SetUsageInDriveTrash(long value) { SetCursor(value); }
 	}
 }
