@@ -35,10 +35,10 @@ namespace CloudStorage
             // unbalanced.
             if (sinceTicks > 0 && AutoCloseFlag) {
                 // Fail before anything is written when no session id is held.
-                if (h.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
+                if (uploadSessionId.Length() == 0) throw new ApiException(508, @"UploadSessionId must be set before attempting to commit a resumable upload.");
                 await JsonBody.WriteNameAsync("cursor");
                 await JsonBody.BeginObjectAsync();
-                await WriteJsonStringAsync("session_id", h.GetText());
+                await WriteJsonStringAsync("session_id", uploadSessionId.GetText());
                 await m("offset", sinceTicks);
                 await JsonBody.EndObjectAsync();
                 await JsonBody.WriteNameAsync("commit");

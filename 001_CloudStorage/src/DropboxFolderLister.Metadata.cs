@@ -134,7 +134,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
     // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
     // file from being uploaded partway.
-    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && h.Length() == 0)
+    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && uploadSessionId.Length() == 0)
       throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
     ValidateLocalFileReadable();
@@ -170,7 +170,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
         await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
         await SendCommandAsync("https://content.dropboxapi.com/2/files/upload_session/finish", 2, "");
-        h.Clear();
+        uploadSessionId.Clear();
       } else {
         await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());

@@ -16,7 +16,7 @@ namespace CloudStorage {
 		private TextBuffer2 createLinkExpiration = new TextBuffer2();
 		private TextBuffer2 createLinkPassword = new TextBuffer2();
 		private TextBuffer2 dateFormat = new TextBuffer2();     // DateFormat
-		private bool isSecure;           // IncludeDeleted
+		private bool includeDeletedEntries;           // IncludeDeleted
 		private bool includeMounted;
 		private bool muteFileUploads;
 		private bool permanentlyDelete;
@@ -32,13 +32,13 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinksCursor = new TextBuffer2();
 		private int lastListMode = -1;
 		/// <summary>The upload session id (upload_session/start).</summary>
-		private new TextBuffer2 h = new TextBuffer2();
+		private new TextBuffer2 uploadSessionId = new TextBuffer2();
 		private new ObjectList2 j = new ObjectList2();
 		private ObjectList2 sharedLinks = new ObjectList2();
 		private TextBuffer2 headers = new TextBuffer2();
 
 		private UploadState requestContext { get { return requestOptions; } }
-		private new bool N { get { return isSecure; } }
+		private new bool N { get { return includeDeletedEntries; } }
 		private bool dwh { get { return includeDeleted; } }
 		private bool autoRename { get { return includeDeleted; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }
@@ -53,9 +53,9 @@ namespace CloudStorage {
 		private IDropboxListing eventSink { get { return listener; } }
 		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
 
-		public bool IsIncludeDeleted() { return includeDeleted; }
-		public void SetIncludeDeleted(bool value) { includeDeleted = value; }
-		private bool IncludeDeleted() { return isSecure; }
+		public bool IsRenameIfExists() { return includeDeleted; }
+		public void SetRenameIfExists(bool value) { includeDeleted = value; }
+		private bool IncludeDeleted() { return includeDeletedEntries; }
 		private void SetSharedLinksMarker(string value) { sharedLinksCursor.Set(value); }
 		private void SetPageCursor(string value) { pageCursor.Set(value); }
 		private void SetLatestCursor(string value) { latestCursor.Set(value); }

@@ -33,13 +33,13 @@ namespace CloudStorage
 		/// </summary>
 		private async Task UploadChunkAsync(ByteBuffer2 chunk, long offset)
 		{
-			bool isNewSession = h.Length() == 0;
+			bool isNewSession = uploadSessionId.Length() == 0;
 			if (!isNewSession) {
 				TextBuffer2 payload = new TextBuffer2();
 				try {
 					// The cursor offset is StartByte, the byte count already sent in this session,
 					// not the offset argument; the server checks it against what it has received.
-					payload.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", h.GetText(), StartByte);
+					payload.Format("{\"cursor\":{\"session_id\":\"%s\",\"offset\":%lld}}", uploadSessionId.GetText(), StartByte);
 					AddHeader("arg", payload.GetText());
 				} finally {
 					payload = null;
@@ -54,7 +54,7 @@ namespace CloudStorage
 					// raised as a service error instead of retrying with no cursor.
 					throw new ApiException(600, "Failed to create upload session.");
 				} else {
-					h.Set(GetResponseText());
+					uploadSessionId.Set(GetResponseText());
 				}
 			}
 			// Advances the cursor only after the send succeeded; for example, 4096 bytes at

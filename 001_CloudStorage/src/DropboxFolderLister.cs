@@ -339,10 +339,10 @@ namespace CloudStorage {
         {
           if (this.request.IsQuery())
           {
-            value = this.owner.isSecure ? "True" : "False";
+            value = this.owner.includeDeletedEntries ? "True" : "False";
             return true;
           }
-          this.owner.isSecure = this.request.GetBool();
+          this.owner.includeDeletedEntries = this.request.GetBool();
           value = "";
           return true;
         }
@@ -438,10 +438,10 @@ namespace CloudStorage {
         {
           if (this.request.IsQuery())
           {
-            value = this.owner.IsIncludeDeleted() ? "True" : "False";
+            value = this.owner.IsRenameIfExists() ? "True" : "False";
             return true;
           }
-          this.owner.SetIncludeDeleted(this.request.GetBool());
+          this.owner.SetRenameIfExists(this.request.GetBool());
           value = "";
           return true;
         }
