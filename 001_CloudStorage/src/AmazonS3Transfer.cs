@@ -76,7 +76,7 @@ namespace CloudStorage {
 		public void PutObject(string bucket, string key, byte[] data) {
 			Stream2 saved = uploadStream;
 			uploadStream = null;
-			try { Request("PUT", bucket, key, data ?? StringUtil.pkc, false); } finally { uploadStream = saved; }
+			try { Request("PUT", bucket, key, data ?? StringUtil.EmptyBytes, false); } finally { uploadStream = saved; }
 		}
 
 		/// <summary>Gets an object's bytes (from StartByte on when it is above 0).</summary>
@@ -107,7 +107,7 @@ namespace CloudStorage {
 				AddQueryParamIfSet("continuation-token", token);
 				System.Collections.Generic.List<string[]> page = new System.Collections.Generic.List<string[]>();
 				token = ListPage(bucket, page);
-				foreach (string[] item in page) onItem(item[0], item[1] == "dir", ByteArrayHelper.pK(item[2]), item[3]);
+				foreach (string[] item in page) onItem(item[0], item[1] == "dir", ByteArrayHelper.ParseLong(item[2]), item[3]);
 			} while (token.Length > 0);
 		}
 
@@ -148,7 +148,7 @@ namespace CloudStorage {
 				int colon = line.IndexOf(':');
 				if (colon > 0) AddRequestHeader(line.Substring(0, colon).Trim(), line.Substring(colon + 1).Trim());
 			}
-			byte[] data = body ?? StringUtil.pkc;
+			byte[] data = body ?? StringUtil.EmptyBytes;
 			TextBuffer authorization = new TextBuffer();
 			signer.Reset();
 			signer.SetCredentials(clientId, clientSecret, "s3");
@@ -219,7 +219,7 @@ namespace CloudStorage {
 			TextBuffer bucket = new TextBuffer(), key = new TextBuffer();
 			Split(path, bucket, key);
 			if (key.GetLength() == 0) { CreateBucket(bucket.GetText()); return; }
-			PutObject(bucket.GetText(), key.GetText().TrimEnd('/') + "/", StringUtil.pkc);
+			PutObject(bucket.GetText(), key.GetText().TrimEnd('/') + "/", StringUtil.EmptyBytes);
 		}
 		public void createFolder(string parent, string name) { createFolder(parent.TrimEnd('/') + "/" + name); }
 
@@ -259,7 +259,7 @@ namespace CloudStorage {
 			fileInfo.Name = key.GetText();
 			fileInfo.Exists = Exists(bucket.GetText(), key.GetText());
 			if (fileInfo.Exists) {
-				fileInfo.Size = ByteArrayHelper.pK(GetResponseHeader("Content-Length"));
+				fileInfo.Size = ByteArrayHelper.ParseLong(GetResponseHeader("Content-Length"));
 				fileInfo.Modified = GetResponseHeader("Last-Modified");
 			}
 			return fileInfo.Exists;

@@ -34,7 +34,7 @@ namespace CloudStorage {
 			if (sas.Length > 0) url.Append(url.ToString().IndexOf('?') < 0 ? '?' : '&').Append(sas);
 			AddRequestHeader("x-ms-version", "2020-10-02");
 			for (int i = 0; headers != null && i < headers.Length; i += 2) AddRequestHeader(headers[i], headers[i + 1]);
-			byte[] data = body ?? StringUtil.pkc;
+			byte[] data = body ?? StringUtil.EmptyBytes;
 			if (clientSecret.Length > 0) { account = clientId; accountKey = clientSecret; }
 			if (accountKey.Length > 0) {
 				TextBuffer signature = new TextBuffer();
@@ -70,7 +70,7 @@ namespace CloudStorage {
 			fileInfo.reset();
 			try { Azure("HEAD", path, null, null, null); } catch (ServiceException e) when (e.getCode() == 404) { return false; }
 			fileInfo.Exists = true; fileInfo.Name = path;
-			fileInfo.Size = ByteArrayHelper.pK(GetResponseHeader("Content-Length"));
+			fileInfo.Size = ByteArrayHelper.ParseLong(GetResponseHeader("Content-Length"));
 			fileInfo.Modified = GetResponseHeader("Last-Modified");
 			return true;
 		}
@@ -90,7 +90,7 @@ namespace CloudStorage {
 			string container, name;
 			Split(path, out container, out name);
 			if (name.Length == 0) Azure("PUT", container, new[] { "restype", "container" }, null, null);
-			else Azure("PUT", path.TrimEnd('/') + "/", null, new[] { "x-ms-blob-type", "BlockBlob" }, StringUtil.pkc);
+			else Azure("PUT", path.TrimEnd('/') + "/", null, new[] { "x-ms-blob-type", "BlockBlob" }, StringUtil.EmptyBytes);
 		}
 		public void createFolder(string parent, string name) { createFolder(parent.TrimEnd('/') + "/" + name); }
 		public void removeDirectory(string path) {
@@ -131,7 +131,7 @@ namespace CloudStorage {
 				ReadXml();
 				for (int i = 1; xml.HasXPathMatch("/EnumerationResults/Blobs/Blob[" + i + "]"); i++) {
 					string b = "/EnumerationResults/Blobs/Blob[" + i + "]/";
-					onItem(Text(b + "Name"), false, ByteArrayHelper.pK(Text(b + "Properties/Content-Length")), Text(b + "Properties/Last-Modified"));
+					onItem(Text(b + "Name"), false, ByteArrayHelper.ParseLong(Text(b + "Properties/Content-Length")), Text(b + "Properties/Last-Modified"));
 				}
 				for (int i = 1; xml.HasXPathMatch("/EnumerationResults/Blobs/BlobPrefix[" + i + "]"); i++)
 					onItem(Text("/EnumerationResults/Blobs/BlobPrefix[" + i + "]/Name"), true, 0, "");
@@ -179,7 +179,7 @@ namespace CloudStorage {
 			ReadXml();
 			List<string> dirs = new List<string>();
 			for (int i = 1; xml.HasXPathMatch("/EnumerationResults/Entries/File[" + i + "]"); i++)
-				Item(prefix + Text("/EnumerationResults/Entries/File[" + i + "]/Name"), false, ByteArrayHelper.pK(Text("/EnumerationResults/Entries/File[" + i + "]/Properties/Content-Length")), "", "");
+				Item(prefix + Text("/EnumerationResults/Entries/File[" + i + "]/Name"), false, ByteArrayHelper.ParseLong(Text("/EnumerationResults/Entries/File[" + i + "]/Properties/Content-Length")), "", "");
 			for (int i = 1; xml.HasXPathMatch("/EnumerationResults/Entries/Directory[" + i + "]"); i++) {
 				string name = Text("/EnumerationResults/Entries/Directory[" + i + "]/Name");
 				Item(prefix + name, true, 0, "", "");

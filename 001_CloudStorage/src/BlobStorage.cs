@@ -923,7 +923,7 @@ namespace CloudStorage {
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
 			// action.
-			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).b (GetResponseHeader ("x-ms-lease-time")) : - 1;
+			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).ToInt (GetResponseHeader ("x-ms-lease-time")) : - 1;
 		}
 
 		/// <summary>
@@ -1360,7 +1360,7 @@ namespace CloudStorage {
 				else if (CompareStart ("L:", item, 2) == 0) blockListType = 2;
 				else throw new ServiceException (202, "Malformed block list string; each item must begin with \"C:\", \"U:\", or \"L:\".");
 				if (! (GetLength (item) > 2)) throw new ServiceException (202, "Malformed block string; each item must include a block Id.");
-				AddBlockToList (ByteArrayHelper.eM (item, 2), blockListType);
+				AddBlockToList (ByteArrayHelper.SubstringFrom (item, 2), blockListType);
 			}
 
 		}

@@ -4,20 +4,20 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>The sync family's static text/byte helpers (the counterpart of StringUtil2; the same codec format numbers).</summary>
 	internal static class ByteArrayHelper {
-		public static byte[] x(byte[] data, int offset, int count) { return StringUtil2.Copy(data, offset, count); }
-		public static byte[] U(byte[] data) { return StringUtil2.W(data); }
-		public static int K(byte[] data, int offset, int count) { return StringUtil2.I(data, offset, count); }
+		public static byte[] Copy(byte[] data, int offset, int count) { return StringUtil2.Copy(data, offset, count); }
+		public static byte[] CopyAll(byte[] data) { return StringUtil2.W(data); }
+		public static int ReadBigEndian(byte[] data, int offset, int count) { return StringUtil2.I(data, offset, count); }
 		/// <summary>value as a count-byte big-endian array.</summary>
-		public static byte[] S(int value, int count) { return StringUtil2.C(value, count); }
+		public static byte[] ToBigEndian(int value, int count) { return StringUtil2.C(value, count); }
 
 		public static bool IsEmpty(string text) { return string.IsNullOrEmpty(text); }
-		public static bool pR(string text) { return string.IsNullOrEmpty(text); }
-		public static bool ea(string a, string b) { return a == b; }
+		public static bool IsNullOrEmpty(string text) { return string.IsNullOrEmpty(text); }
+		public static bool AreEqual(string a, string b) { return a == b; }
 		/// <summary>The system's default charset (the target of DecodeUtf8).</summary>
-		public static Encoding C() { return Encoding.Default; }
-		public static bool fN(string text) { return StringUtil2.VP(text); }
+		public static Encoding DefaultEncoding() { return Encoding.Default; }
+		public static bool IsRawUtf8(string text) { return StringUtil2.VP(text); }
 		/// <summary>Base64 of data[offset, offset+count), broken every lineLength chars when lineBreaks.</summary>
-		public static byte[] C(byte[] data, int offset, int count, bool lineBreaks, int lineLength) {
+		public static byte[] EncodeBase64(byte[] data, int offset, int count, bool lineBreaks, int lineLength) {
 			string b64 = Convert.ToBase64String(data, offset, count);
 			if (lineBreaks && lineLength > 0) {
 				var sb = new StringBuilder();
@@ -26,52 +26,52 @@ namespace CloudStorage {
 			}
 			return Encoding.ASCII.GetBytes(b64);
 		}
-		public static bool fC(string text) { return StringUtil2.VS(text); }
-		public static string eM(string text, int start) { return StringUtil2.SubstringFrom(text, start); }
-		public static string jx(string text, int start, int end) { return StringUtil2.Substring(text, start, end); }
-		public static long pK(string text) { return TextFormat.ParseLong(text); }
-		public static int po(string text) { return (int)TextFormat.ParseLong(text); }
-		public static string[] J(string text, string separator, bool trim, bool keepEmpty) { return StringUtil2.J(text, separator, trim, keepEmpty); }
-		public static string[] T(string text, string separator, bool trim) { return StringUtil2.J(text, separator, trim, false); }
+		public static bool IsAscii(string text) { return StringUtil2.VS(text); }
+		public static string SubstringFrom(string text, int start) { return StringUtil2.SubstringFrom(text, start); }
+		public static string Substring(string text, int start, int end) { return StringUtil2.Substring(text, start, end); }
+		public static long ParseLong(string text) { return TextFormat.ParseLong(text); }
+		public static int ParseInt(string text) { return (int)TextFormat.ParseLong(text); }
+		public static string[] SplitBy(string text, string separator, bool trim, bool keepEmpty) { return StringUtil2.J(text, separator, trim, keepEmpty); }
+		public static string[] SplitBy(string text, string separator, bool trim) { return StringUtil2.J(text, separator, trim, false); }
 		public static string[] Split(string text, string separator) { return StringUtil2.J(text, separator, false, false); }
-		public static string[] ev(string text, string separator) { return StringUtil2.J(text, separator, false, false); }
+		public static string[] SplitOn(string text, string separator) { return StringUtil2.J(text, separator, false, false); }
 
 		public static byte[] ToBytes(string text) { return StringUtil2.GetBytes(text); }
 		public static byte[] Utf8Encode(string text) { return StringUtil2.GetBytes(text); }
-		public static byte[] pM(string text) { return StringUtil2.GetBytes(text); }
-		public static byte[] pS(string text) { return StringUtil2.GetBytes(text); }
-		public static byte[] pY(string text) { return StringUtil2.GetBytes(text); }
+		public static byte[] GetBytes(string text) { return StringUtil2.GetBytes(text); }
+		public static byte[] GetUtf8Bytes(string text) { return StringUtil2.GetBytes(text); }
+		public static byte[] EncodeText(string text) { return StringUtil2.GetBytes(text); }
 		public static string ToText(byte[] data) { return StringUtil2.GetString(data); }
-		public static string pl(byte[] data) { return StringUtil2.GetString(data); }
-		public static string pV(byte[] data) { return StringUtil2.GetString(data); }
-		public static string pd(byte[] data) { return StringUtil2.GetString(data); }
+		public static string GetString(byte[] data) { return StringUtil2.GetString(data); }
+		public static string GetUtf8String(byte[] data) { return StringUtil2.GetString(data); }
+		public static string DecodeText(byte[] data) { return StringUtil2.GetString(data); }
 		public static string ToRawString(byte[] data) { return StringUtil2.GetRawString(data); }
-		public static string jI(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
-		public static string eI(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
-		public static byte[] eJ(string text, string charset) { return ByteEncoder.v(text, charset); }
+		public static string RawText(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
+		public static string DecodeBytes(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
+		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
 
 		public static string Base64Encode(byte[] data) { return StringUtil2.o(data); }
 		public static byte[] Base64Decode(string text) { return Convert.FromBase64String((text ?? "").Trim()); }
 		/// <summary>A copy of data.</summary>
-		public static byte[] b(byte[] data) { return StringUtil2.W(data); }
-		public static byte[] b(byte[] der, string label) { return StringUtil2.PemEncode(der, label); }
-		public static string n(long value, int digits, bool upper) { return StringUtil2.W(value, digits, upper); }
-		public static byte[] J(int format, byte[] data) { return StringUtil2.p(format, data); }
+		public static byte[] CopyOf(byte[] data) { return StringUtil2.W(data); }
+		public static byte[] PemEncode(byte[] der, string label) { return StringUtil2.PemEncode(der, label); }
+		public static string ToHex(long value, int digits, bool upper) { return StringUtil2.W(value, digits, upper); }
+		public static byte[] Encode(int format, byte[] data) { return StringUtil2.p(format, data); }
 	}
 
 	/// <summary>The sync family's shared constants and platform flags (the root component StringUtil's statics).</summary>
 	internal partial class StringUtil {
-		public const char pke = '\r';
+		public const char CR = '\r';
 		public const char f = '\n';
 		public static readonly byte[] N = { 13, 10 };
-		public static readonly byte[] pkc = new byte[0];
+		public static readonly byte[] EmptyBytes = new byte[0];
 		/// <summary>True on Windows, where the platform's certificate functions can be used.</summary>
-		public static bool X { get { return Environment.OSVersion.Platform == PlatformID.Win32NT; } }
+		public static bool IsWindows { get { return Environment.OSVersion.Platform == PlatformID.Win32NT; } }
 	}
 
 	internal static class Constants {
 		public static readonly byte[] EmptyBytes = new byte[0];
-		public static readonly byte[] j = new byte[0];
+		public static readonly byte[] NoBytes = new byte[0];
 	}
 
 	internal static class JsonEncoder {
@@ -80,14 +80,14 @@ namespace CloudStorage {
 	}
 
 	internal static class TextConverter {
-		public static string C(byte[] data) { return StringUtil2.GetString(data); }
-		public static byte[] T(string text) { return StringUtil2.GetBytes(text); }
+		public static string GetString(byte[] data) { return StringUtil2.GetString(data); }
+		public static byte[] GetBytes(string text) { return StringUtil2.GetBytes(text); }
 	}
 
 	internal static class ArrayUtil {
 		public static void C(byte[] src, int srcOffset, byte[] dst, int dstOffset, int count) { Array.Copy(src, srcOffset, dst, dstOffset, count); }
 		public static void C(bool[] src, int srcOffset, bool[] dst, int dstOffset, int count) { Array.Copy(src, srcOffset, dst, dstOffset, count); }
 		/// <summary>The current time in milliseconds.</summary>
-		public static long p() { return MonotonicClock.NowMilliseconds(); }
+		public static long NowMilliseconds() { return MonotonicClock.NowMilliseconds(); }
 	}
 }

@@ -6,10 +6,10 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>One certificate of a store, parsed from its DER encoding (X.509 v1-v3), with its private key when the store holds one.</summary>
 	internal sealed class CertEntry {
-		private byte[] der = Constants.j;
+		private byte[] der = Constants.NoBytes;
 		private bool keyOnly;
 		private int version;
-		private byte[] serial = Constants.j;
+		private byte[] serial = Constants.NoBytes;
 		private string sigAlgOid = "";
 		private Asn1Node issuer, subject;
 		private DateTime notBefore, notAfter;
@@ -18,7 +18,7 @@ namespace CloudStorage {
 		private readonly ObjectList extensions = new ObjectList();
 		private string friendlyName = "";
 		/// <summary>The signed part (tbsCertificate), its signature and the signature's algorithm.</summary>
-		public byte[] Tbs = Constants.j, Signature = Constants.j;
+		public byte[] Tbs = Constants.NoBytes, Signature = Constants.NoBytes;
 		/// <summary>The private key the store holds for this certificate (null when none).</summary>
 		public PrivateKeyInfo PrivateKey;
 
@@ -79,8 +79,8 @@ namespace CloudStorage {
 		public string IssuerText() { return NameText(issuer, true); }
 		/// <summary>The issuer in encoding order.</summary>
 		public string IssuerInOrder() { return NameText(issuer, false); }
-		public byte[] SubjectDer() { return subject == null ? Constants.j : subject.Der; }
-		public byte[] IssuerDer() { return issuer == null ? Constants.j : issuer.Der; }
+		public byte[] SubjectDer() { return subject == null ? Constants.NoBytes : subject.Der; }
+		public byte[] IssuerDer() { return issuer == null ? Constants.NoBytes : issuer.Der; }
 		/// <summary>The start of the validity period (local time, dd-MMM-yyyy HH:mm:ss).</summary>
 		public string NotBeforeText() { return keyOnly || der.Length == 0 ? "" : DateText(notBefore); }
 		/// <summary>The end of the validity period.</summary>

@@ -17,7 +17,7 @@ namespace CloudStorage
 		public string GetName() { return name; }
 		public byte[] GetValue() { return value; }
 		public bool IsCritical() { return this.critical; }
-		public void SetValue(byte[] data) { value = ByteArrayHelper.b(data); }
+		public void SetValue(byte[] data) { value = ByteArrayHelper.CopyOf(data); }
 		public void SetCritical(bool isCritical) { this.critical = isCritical;  }
 		public void SetName(string oid) { name = oid; }
 		public override object Clone() { return this.MemberwiseClone(); }

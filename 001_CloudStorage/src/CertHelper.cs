@@ -53,7 +53,7 @@ namespace CloudStorage {
 
 	/// <summary>The BIT STRING of a keyUsage extension; g holds its bytes.</summary>
 	internal sealed class KeyUsageBitString {
-		public byte[] Bytes = Constants.j;
+		public byte[] Bytes = Constants.NoBytes;
 		public void Parse(byte[] value) { Bytes = new Asn1Node(value).ContentFrom(1); }
 		public byte[] Encode() {
 			int last = Bytes.Length;

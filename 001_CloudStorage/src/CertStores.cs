@@ -18,13 +18,13 @@ namespace CloudStorage {
 	internal abstract class ICertStore : IDisposable {
 		protected readonly Pkcs12Container container = new Pkcs12Container();
 		protected int storeType;
-		protected byte[] storeData = Constants.j;
+		protected byte[] storeData = Constants.NoBytes;
 		protected string password = "";
 		private bool open;
 
 		public virtual void Open(int type, byte[] data, string storePassword) {
 			storeType = type;
-			storeData = data ?? Constants.j;
+			storeData = data ?? Constants.NoBytes;
 			password = storePassword ?? "";
 			Load();
 			open = true;

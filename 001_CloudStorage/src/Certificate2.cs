@@ -29,8 +29,8 @@ namespace CloudStorage {
 
 		internal static int[] KeyUsageBits = new int[] { 128, 64, 32, 16, 8, 4, 2, 1 };
 		internal static string[] KeyUsageNames = new string[] { "Digital Signatures" , "Key Authentication", "Key Encryption", "Data Encryption", "Key Agreement", "Certificate Signing", "Key Signing", "Encryption Only" };
-		private byte[] encodedCert = Constants.j;
-		private byte[] storeBytes = ByteArrayHelper.pM("MY");
+		private byte[] encodedCert = Constants.NoBytes;
+		private byte[] storeBytes = ByteArrayHelper.GetBytes("MY");
 		private string lastStoreName = "";
 		private string loadedSubject = "";
 		private string storeName = "";
@@ -46,7 +46,7 @@ namespace CloudStorage {
 		private bool editable = false;
 		private bool loaded = false;
 		private int dnFormat = 0;
-		private bool useInternalApi = !StringUtil.X;
+		private bool useInternalApi = !StringUtil.IsWindows;
 		private bool persistPfxKey = true;
 		private bool loadAnyPfxKey = false;
 		private string thumbprint = "";
@@ -94,43 +94,43 @@ namespace CloudStorage {
 			LoadConfig(config, false);
 			Load(type, storeData, name, subjectName, certData);
 		}
-		public Certificate2(int type, byte[] storeData, string name, string subjectName) : this(type, storeData, name, subjectName, Constants.j)
+		public Certificate2(int type, byte[] storeData, string name, string subjectName) : this(type, storeData, name, subjectName, Constants.NoBytes)
 		{
 		}
-		public Certificate2(int type, byte[] storeData, string name, string subjectName, string config) : this(type, storeData, name, subjectName, Constants.j, config)
-		{
-
-		}
-		public Certificate2(int type, string storeData, string name, string subjectName) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j)
-		{
-		}
-
-		public Certificate2(int type, string storeData, string name, string subjectName, string config) : this(type, ByteArrayHelper.pS(storeData), name, subjectName, Constants.j, config)
+		public Certificate2(int type, byte[] storeData, string name, string subjectName, string config) : this(type, storeData, name, subjectName, Constants.NoBytes, config)
 		{
 
 		}
-		public Certificate2(int type, string storeData, string name, byte[] certData) : this(type, ByteArrayHelper.pS(storeData), name, "", certData)
+		public Certificate2(int type, string storeData, string name, string subjectName) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, subjectName, Constants.NoBytes)
+		{
+		}
+
+		public Certificate2(int type, string storeData, string name, string subjectName, string config) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, subjectName, Constants.NoBytes, config)
+		{
+
+		}
+		public Certificate2(int type, string storeData, string name, byte[] certData) : this(type, ByteArrayHelper.GetUtf8Bytes(storeData), name, "", certData)
 		{
 		}
 		public Certificate2(int type, byte[] storeData, string name, byte[] certData) : this(type, storeData, name, "", certData)
 		{
 		}
-		public Certificate2(byte[] certData) : this(9, certData, "", "*", Constants.j)
+		public Certificate2(byte[] certData) : this(9, certData, "", "*", Constants.NoBytes)
 		{
 		}
-		public Certificate2(string certData) : this(8, ByteArrayHelper.pS(certData), "", "*", Constants.j)
+		public Certificate2(string certData) : this(8, ByteArrayHelper.GetUtf8Bytes(certData), "", "*", Constants.NoBytes)
 		{
 		}
 
 		private void LoadConfig(string config, bool reload)
 		{
 			configText = config;
-			if (ByteArrayHelper.pR(config)) return;
-			string[] lines = ByteArrayHelper.J(config, "\n", true, false);
+			if (ByteArrayHelper.IsNullOrEmpty(config)) return;
+			string[] lines = ByteArrayHelper.SplitBy(config, "\n", true, false);
 			for (int index = 0; index < lines.Length; index++)
 			{
 				string line = lines[index];
-				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.jx(line, 0, line.Length - 1);
+				if (line.EndsWith("\r", StringComparison.Ordinal)) line = ByteArrayHelper.Substring(line, 0, line.Length - 1);
 				ConfigLine setting = new ConfigLine(line);
 				if (setting.Is("PersistPFXKey"))
 				{
@@ -167,10 +167,10 @@ namespace CloudStorage {
 		private void Load(int type, byte[] storeData, string name, string subjectName, byte[] certData)
 		{
 			this.storeType = type;
-			storeBytes = ByteArrayHelper.b(storeData);
+			storeBytes = ByteArrayHelper.CopyOf(storeData);
 			storeName = name;
 			subject = subjectName;
-			encodedCert = ByteArrayHelper.b(certData);
+			encodedCert = ByteArrayHelper.CopyOf(certData);
 			this.lastStoreName = name;
 			this.CreateStore();
 			if ((Object)thumbprint != null && thumbprint.Length > 0)
@@ -201,7 +201,7 @@ namespace CloudStorage {
 			{
 				certStore = new FileCertStore();
 				((FileCertStore)certStore).SetPersistKey(persistPfxKey);
-				if (StringUtil.pki)
+				if (StringUtil.HasCngKeyStorage)
 				{
 					if (this.storeType == 3 || this.storeType == 2)
 					{
@@ -291,7 +291,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			storeBytes = ByteArrayHelper.b(data);
+			storeBytes = ByteArrayHelper.CopyOf(data);
 		}
 		public void SetStoreBytesRange(byte[] data, int offset, int length)
 		{
@@ -299,7 +299,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			storeBytes = ByteArrayHelper.x(data, offset, length);
+			storeBytes = ByteArrayHelper.Copy(data, offset, length);
 		}
 		public void SetStoreName(string name)
 		{
@@ -333,7 +333,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			encodedCert = ByteArrayHelper.b(data);
+			encodedCert = ByteArrayHelper.CopyOf(data);
 			this.entry = certStore.FindEntry(subject, data);
 			loaded = true;
 		}
@@ -344,7 +344,7 @@ namespace CloudStorage {
 			{
 				throw new ServiceException(290, "This field cannot be set if a certificate is already loaded.");
 			}
-			encodedCert = ByteArrayHelper.x(data, offset, length);
+			encodedCert = ByteArrayHelper.Copy(data, offset, length);
 			this.entry = certStore.FindEntry(subject, encodedCert);
 			loaded = true;
 		}
@@ -411,16 +411,16 @@ namespace CloudStorage {
 					ObjectList items = pfx.Items();
 					for (int index = 0; index < items.Count; index++)
 					{
-						pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)items[index]).Bag.Record.Encoded(), "CERTIFICATE"));
+						pem += ByteArrayHelper.GetUtf8String(ByteArrayHelper.PemEncode(((ChainItem)items[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 					}
-					if (!ByteArrayHelper.pR(file))
+					if (!ByteArrayHelper.IsNullOrEmpty(file))
 					{
 						Pkcs12Container extra = new Pkcs12Container();
 						extra.LoadFile(file);
 						ObjectList extraItems = extra.Items();
 						for (int index = 0; index < extraItems.Count; index++)
 						{
-							pem += ByteArrayHelper.pV(ByteArrayHelper.b(((ChainItem)extraItems[index]).Bag.Record.Encoded(), "CERTIFICATE"));
+							pem += ByteArrayHelper.GetUtf8String(ByteArrayHelper.PemEncode(((ChainItem)extraItems[index]).Bag.Record.Encoded(), "CERTIFICATE"));
 						}
 					}
 					CertHelper.AddPemChain(this, pem, chain);
@@ -471,7 +471,7 @@ namespace CloudStorage {
 				}
 				else if (raw.Length != 0)
 				{
-					encodedCert = ByteArrayHelper.b(raw, "CERTIFICATE");
+					encodedCert = ByteArrayHelper.PemEncode(raw, "CERTIFICATE");
 				}
 			}
 			return encodedCert;
@@ -497,7 +497,7 @@ namespace CloudStorage {
 		{
 			if (this.entry == null)
 			{
-				return Constants.j;
+				return Constants.NoBytes;
 			}
 			else
 			{
@@ -507,15 +507,15 @@ namespace CloudStorage {
 				if (this.entry.IsKeyOnly() || GetSubjectName() == "")
 				{
 					if (includePrivateKey) xml = GetPrivateKeyXml();
-					if (ByteArrayHelper.pR(xml)) xml = GetPublicKeyXml();
+					if (ByteArrayHelper.IsNullOrEmpty(xml)) xml = GetPublicKeyXml();
 				}
 				else
 				{
 					xml = "<X509Data><X509Certificate>";
-					xml += ByteArrayHelper.pl(ByteArrayHelper.C(raw, 0, raw.Length, true, 72));
+					xml += ByteArrayHelper.GetString(ByteArrayHelper.EncodeBase64(raw, 0, raw.Length, true, 72));
 					xml += "</X509Certificate></X509Data>";
 				}
-				return ByteArrayHelper.pM(xml);
+				return ByteArrayHelper.GetBytes(xml);
 			}
 		}
 
@@ -523,7 +523,7 @@ namespace CloudStorage {
 		{
 			if (this.entry == null)
 			{
-				return Constants.j;
+				return Constants.NoBytes;
 			}
 			else
 			{
@@ -573,7 +573,7 @@ namespace CloudStorage {
 		}
 		public byte[] GetExtension(string oid)
 		{
-			byte[] value = Constants.j;
+			byte[] value = Constants.NoBytes;
 			if (extensions == null)
 			{
 				this.GetExtensions();
@@ -613,7 +613,7 @@ namespace CloudStorage {
 						return;
 					}
 				}
-				extensions.Add(new CertExtension(oid, ByteArrayHelper.b(value), false));
+				extensions.Add(new CertExtension(oid, ByteArrayHelper.CopyOf(value), false));
 			}
 		}
 
@@ -646,7 +646,7 @@ namespace CloudStorage {
 							Asn1Node fullName = name;
 							for (int nameIndex = 0; nameIndex < fullName.ChildCount(); nameIndex++)
 							{
-								urls.Add(ByteArrayHelper.pl(fullName.Child(nameIndex).ContentFrom(0)));
+								urls.Add(ByteArrayHelper.GetString(fullName.Child(nameIndex).ContentFrom(0)));
 							}
 						}
 					}
@@ -991,7 +991,7 @@ namespace CloudStorage {
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
 				usage.Parse(value);
-				int bits = ByteArrayHelper.K(usage.Bytes, 0, usage.Bytes.Length);
+				int bits = ByteArrayHelper.ReadBigEndian(usage.Bytes, 0, usage.Bytes.Length);
 				return bits & 255;
 			}
 		}
@@ -1004,7 +1004,7 @@ namespace CloudStorage {
 			if (bits > 0)
 			{
 				KeyUsageBitString usage = new KeyUsageBitString();
-				usage.Bytes = ByteArrayHelper.S(bits, 2);
+				usage.Bytes = ByteArrayHelper.ToBigEndian(bits, 2);
 				this.SetExtension("2.5.29.15", usage.Encode());
 			}
 			else
@@ -1101,7 +1101,7 @@ namespace CloudStorage {
 				PublicKeyInfo publicKey = this.GetPublicKey();
 				if (publicKey == null && GetPublicKeyBlob().Length > 0)
 				{
-					Certificate2 blobCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+					Certificate2 blobCert = new Certificate2(ByteArrayHelper.EncodeText(GetPublicKeyBlob()));
 					publicKey = blobCert.GetPublicKey();
 				}
 				if (publicKey != null)
@@ -1111,7 +1111,7 @@ namespace CloudStorage {
 						RsaPublicKey rsaKey = (RsaPublicKey)publicKey;
 						if (rsaKey == null && GetPublicKeyBlob().Length > 0)
 						{
-							Certificate2 rsaCert = new Certificate2(ByteArrayHelper.pY(GetPublicKeyBlob()));
+							Certificate2 rsaCert = new Certificate2(ByteArrayHelper.EncodeText(GetPublicKeyBlob()));
 							rsaKey = (RsaPublicKey)(rsaCert.GetPublicKey());
 						}
 						if (rsaKey != null)
@@ -1174,10 +1174,10 @@ namespace CloudStorage {
 
 					int hashType;
 					// hash alg
-					if (ByteArrayHelper.ea(algorithm, "SHA1")) hashType = 7;
-					else if (ByteArrayHelper.ea(algorithm, "SHA256")) hashType = 15;
+					if (ByteArrayHelper.AreEqual(algorithm, "SHA1")) hashType = 7;
+					else if (ByteArrayHelper.AreEqual(algorithm, "SHA256")) hashType = 15;
 					else hashType = 6;
-					byte[] hex = ByteArrayHelper.J(8, ByteArrayHelper.J(hashType, blob));
+					byte[] hex = ByteArrayHelper.Encode(8, ByteArrayHelper.Encode(hashType, blob));
 					int position = 0;
 					while (position < hex.Length)
 					{
@@ -1223,7 +1223,7 @@ namespace CloudStorage {
 		}
 		public bool UseInternalApi()
 		{
-			return useInternalApi || !StringUtil.X;
+			return useInternalApi || !StringUtil.IsWindows;
 		}
 
 		public bool IsSmartCard()

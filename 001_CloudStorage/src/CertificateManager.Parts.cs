@@ -41,7 +41,7 @@ namespace CloudStorage {
 
 	/// <summary>The keyUsage BIT STRING of flags given as big-endian bytes j (decipherOnly 0x8000 high): their low byte is the first byte of the bits.</summary>
 	internal sealed class DerEncoder {
-		public byte[] Flags = Constants.j;
+		public byte[] Flags = Constants.NoBytes;
 		public byte[] Encode() {
 			byte[] bits = (byte[])Flags.Clone();
 			Array.Reverse(bits);
@@ -51,8 +51,8 @@ namespace CloudStorage {
 
 	/// <summary>One value set of a request attribute (D sets its encoded value).</summary>
 	internal sealed class CsrAttributeSet {
-		private byte[] value = Constants.j;
-		public void SetValue(byte[] encoded) { value = encoded ?? Constants.j; }
+		private byte[] value = Constants.NoBytes;
+		public void SetValue(byte[] encoded) { value = encoded ?? Constants.NoBytes; }
 		public byte[] Value() { return value; }
 	}
 
@@ -93,7 +93,7 @@ namespace CloudStorage {
 	internal sealed class CertificateContainer {
 		private readonly Pkcs12Container container = new Pkcs12Container();
 		private readonly List<PrivateKeyInfo> keys = new List<PrivateKeyInfo>();
-		private byte[] data = Constants.j;
+		private byte[] data = Constants.NoBytes;
 		private int type;
 
 		/// <summary>A container over a store's certificate (the one of the entry).</summary>
@@ -108,7 +108,7 @@ namespace CloudStorage {
 
 		/// <summary>Parses data (PFX with its password, PEM, DER or base64, P7B).</summary>
 		public void Load(byte[] value, string password) {
-			data = value ?? Constants.j;
+			data = value ?? Constants.NoBytes;
 			string text = Encoding.ASCII.GetString(data);
 			if (text.IndexOf("-----BEGIN PKCS7-----", StringComparison.Ordinal) >= 0) {
 				var p7 = new Pkcs7CertStore();
@@ -153,7 +153,7 @@ namespace CloudStorage {
 		/// <summary>The data as given (PFX or PEM with the key).</summary>
 		public byte[] DataWithKey() { return data; }
 		/// <summary>The selected certificate's encoding.</summary>
-		public byte[] Encoded() { return Selected() == null ? Constants.j : Selected().Encoded(); }
+		public byte[] Encoded() { return Selected() == null ? Constants.NoBytes : Selected().Encoded(); }
 
 		// ---- named keys ----
 		/// <summary>The key of a name, or null.</summary>
@@ -240,7 +240,7 @@ namespace CloudStorage {
 
 		public override void OpenStore(int type, byte[] content, string storePassword) {
 			storeType = type;
-			storeData = content ?? Constants.j;
+			storeData = content ?? Constants.NoBytes;
 			password = storePassword ?? "";
 			if (type == 0 || type == 1) store = WinSSL.CertOpenSystemStore(type, StringUtil2.Vm(storeData));
 			else store = Certificates.CertificateUtils.OpenStoreFromBytes(File.Exists(StringUtil2.Vm(storeData)) ? File.ReadAllBytes(StringUtil2.Vm(storeData)) : storeData, password, true);

@@ -409,8 +409,8 @@ namespace CloudStorage {
 		}
 		/// <summary>A PKCS#7 (P7B) of certificates: a SignedData with no content and no signers.</summary>
 		public static byte[] Pkcs7(IList<byte[]> certificates) {
-			byte[] signedData = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(0x31, Constants.j), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1")),
-				Asn1Node.Encode(0xa0, Asn1Node.Concat(new List<byte[]>(certificates).ToArray())), Asn1Node.Encode(0x31, Constants.j));
+			byte[] signedData = Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 1 }), Asn1Node.Encode(0x31, Constants.NoBytes), Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1")),
+				Asn1Node.Encode(0xa0, Asn1Node.Concat(new List<byte[]>(certificates).ToArray())), Asn1Node.Encode(0x31, Constants.NoBytes));
 			return Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.2"), Asn1Node.Encode(0xa0, signedData));
 		}
 		private static string B64Url(byte[] data) { return Convert.ToBase64String(new KeyNumber(data).Bytes()).TrimEnd('=').Replace('+', '-').Replace('/', '_'); }

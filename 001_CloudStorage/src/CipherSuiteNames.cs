@@ -55,7 +55,7 @@ namespace CloudStorage {
 		private static Entry Find(int code) { foreach (Entry e in Catalog) if (e.Code == (code & 0xFFFF)) return e; return null; }
 
 		private readonly Entry entry;
-		private byte[] key = Constants.j, macKey = Constants.j, salt = Constants.j;
+		private byte[] key = Constants.NoBytes, macKey = Constants.NoBytes, salt = Constants.NoBytes;
 		private ICryptoTransform transform;
 		private GcmCipher gcm;
 		private byte[] nonce, aad, tag;
@@ -156,7 +156,7 @@ namespace CloudStorage {
 		// ---- keyed record cipher ----
 		/// <summary>Keys the cipher of one direction: key, IV (CBC) and MAC key; salt is the AEAD implicit IV.</summary>
 		public void Init(byte[] cipherKey, byte[] iv, byte[] mac, byte[] implicitIv) {
-			key = cipherKey ?? Constants.j; macKey = mac ?? Constants.j; salt = implicitIv ?? Constants.j;
+			key = cipherKey ?? Constants.NoBytes; macKey = mac ?? Constants.NoBytes; salt = implicitIv ?? Constants.NoBytes;
 			if (entry.Aead) { if (key.Length > 0) gcm = new GcmCipher(key); return; }
 			if (key.Length == 0) return;
 			SymmetricAlgorithm alg = entry.Cipher == "3DES" ? (SymmetricAlgorithm)TripleDES.Create() : new AesCipher();
@@ -203,7 +203,7 @@ namespace CloudStorage {
 		/// <summary>HKDF-Extract(salt, ikm).</summary>
 		public static byte[] l(string hash, byte[] salt, byte[] ikm) {
 			if (salt == null || salt.Length == 0) salt = new byte[HashFactory.I(hash).HashSize / 8];
-			return HashFactory.HMAC(hash, salt, ikm ?? Constants.j);
+			return HashFactory.HMAC(hash, salt, ikm ?? Constants.NoBytes);
 		}
 		/// <summary>HKDF-Expand-Label(secret, label, context, length) with the "tls13 " prefix (prefix kind 0).</summary>
 		public static byte[] J(string hash, byte[] secret, byte[] label, byte[] context, int length, int prefixKind) {
@@ -220,7 +220,7 @@ namespace CloudStorage {
 		}
 		private static byte[] Expand(string hash, byte[] prk, byte[] info, int length) {
 			var output = new MemoryStream();
-			byte[] t = Constants.j;
+			byte[] t = Constants.NoBytes;
 			for (byte i = 1; output.Length < length; i++) {
 				t = HashFactory.HMAC(hash, prk, Asn1Node.Concat(t, info, new[] { i }));
 				output.Write(t, 0, t.Length);
@@ -291,10 +291,10 @@ namespace CloudStorage {
 		}
 		public byte[] Encrypt(byte[] nonce, byte[] aad, byte[] plain) {
 			byte[] c = Ctr(nonce, plain);
-			return Asn1Node.Concat(c, Tag(nonce, aad ?? Constants.j, c));
+			return Asn1Node.Concat(c, Tag(nonce, aad ?? Constants.NoBytes, c));
 		}
 		public byte[] Decrypt(byte[] nonce, byte[] aad, byte[] cipherText, byte[] tag) {
-			byte[] expected = Tag(nonce, aad ?? Constants.j, cipherText);
+			byte[] expected = Tag(nonce, aad ?? Constants.NoBytes, cipherText);
 			int diff = tag == null || tag.Length != 16 ? 1 : 0;
 			for (int i = 0; i < 16 && diff == 0; i++) diff |= expected[i] ^ tag[i];
 			if (diff != 0) throw new CryptographicException("AEAD tag mismatch.");

@@ -44,7 +44,7 @@ namespace CloudStorage {
 
 		public int VX() { return logLevel; }
 		/// <summary>Clears the error kept from an earlier operation.</summary>
-		public void Vt() { J((Exception)null); }
+		public void Vt() { SetPendingError((Exception)null); }
 		/// <summary>Sets the remote host: the name that a connect gives (while the socket is closed), then the address
 		/// that each datagram comes from.</summary>
 		public void jV(string host) {
@@ -125,7 +125,7 @@ namespace CloudStorage {
 					if (!a() || socket != s) break;
 					// A port-unreachable answer to an earlier send is not fatal for UDP.
 					if (error.SocketErrorCode == SocketError.ConnectionReset) continue;
-					J(new ServiceException(error.ErrorCode, error.Message));
+					SetPendingError(new ServiceException(error.ErrorCode, error.Message));
 					break;
 				}
 				byte[] datagram = new byte[length];

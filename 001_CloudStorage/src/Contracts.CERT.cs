@@ -10,7 +10,7 @@ namespace CloudStorage {
 	/// <summary>An X.509 certificate of a store (PEM, DER, PFX or system store) with its key and parsed fields.</summary>
 	internal sealed class CertificateHandle {
 		private int storeType;
-		private byte[] store = Constants.j;
+		private byte[] store = Constants.NoBytes;
 		private string password = "";
 		private string subject = "";
 		private ICertStore certStore;
@@ -79,7 +79,7 @@ namespace CloudStorage {
 			return string.Join(", ", names.ToArray());
 		}
 		/// <summary>The DER encoding.</summary>
-		public byte[] Encoded() { return entry == null ? Constants.j : entry.Encoded(); }
+		public byte[] Encoded() { return entry == null ? Constants.NoBytes : entry.Encoded(); }
 		public byte[] EncodedBytes() { return Encoded(); }
 		/// <summary>0 within the validity period, -1 before it, 1 after it.</summary>
 		public int ValidityStatus() {
@@ -245,7 +245,7 @@ namespace CloudStorage {
 
 		private byte[] Extension(string oid) {
 			if (entry != null) foreach (CertExtension e in entry.Extensions()) if (e.GetName() == oid) return e.GetValue();
-			return Constants.j;
+			return Constants.NoBytes;
 		}
 	}
 

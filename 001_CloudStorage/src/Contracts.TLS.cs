@@ -81,7 +81,7 @@ namespace CloudStorage {
 		protected internal virtual string GetProperty(ConfigLine setting) {
 			if (setting.Is("CodePage") || setting.Is("Charset")) {
 				if (setting.IsGet()) return charset;
-				W(setting.GetValue());
+				SetCharset(setting.GetValue());
 				return "";
 			}
 			throw new ServiceException(202, "Unknown config property name \"" + setting.GetName() + "\".");

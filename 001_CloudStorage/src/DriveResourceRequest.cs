@@ -1382,7 +1382,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
         if (decodeQuery) {
           name.UrlDecode();
           value.UrlDecode();
-          if (ByteArrayHelper.fN(value.GetText())) {
+          if (ByteArrayHelper.IsRawUtf8(value.GetText())) {
             value.SetUtf8FromRaw(value.GetText());
           }
         }

@@ -96,7 +96,7 @@ namespace CloudStorage {
 		private void List(string folderId, string prefix, bool recursive) {
 			foreach (string[] f in Children(folderId, null)) {
 				bool isDir = f[2] == FolderType;
-				Item(prefix + f[1], isDir, ByteArrayHelper.pK(f[3]), f[4], f[0]);
+				Item(prefix + f[1], isDir, ByteArrayHelper.ParseLong(f[3]), f[4], f[0]);
 				if (isDir && recursive) List(f[0], prefix + f[1] + "/", true);
 			}
 		}

@@ -15,7 +15,7 @@ namespace CloudStorage {
 		private readonly Stack<KeyValuePair<int, MemoryStream>> open = new Stack<KeyValuePair<int, MemoryStream>>();
 
 		public ExtensionBuilder() { }
-		public ExtensionBuilder(byte[] encoded) { data = encoded ?? Constants.j; }
+		public ExtensionBuilder(byte[] encoded) { data = encoded ?? Constants.NoBytes; }
 		private ExtensionBuilder(Asn1Node parsed) { node = parsed; data = parsed.Der; }
 
 		// ---- writing ----
@@ -38,7 +38,7 @@ namespace CloudStorage {
 		/// <summary>Writes an OBJECT IDENTIFIER.</summary>
 		public void WriteOid(string oid) { Write(Asn1Node.Oid(oid)); }
 		/// <summary>Writes an OCTET STRING.</summary>
-		public void WriteOctetString(byte[] value) { Write(Asn1Node.Encode(4, value ?? Constants.j)); }
+		public void WriteOctetString(byte[] value) { Write(Asn1Node.Encode(4, value ?? Constants.NoBytes)); }
 		/// <summary>Writes the elements of another builder.</summary>
 		public void WriteBuilder(ExtensionBuilder other) { Write(other.ToArray()); }
 		/// <summary>Closes the elements still open and gives the encoding.</summary>

@@ -18,7 +18,7 @@ namespace CloudStorage {
 		/// <summary>An upload is running (the next request keeps its parameters).</summary>
 		protected internal new bool N;
 		private string nextUrl = "", uploadFile = "";
-		private byte[] postData = StringUtil.pkc;
+		private byte[] postData = StringUtil.EmptyBytes;
 		private int authScheme = 3, responseMode;
 		private string authUser = "", authPassword = "", authToken = "";
 		private bool encodeUrl = true;
@@ -44,7 +44,7 @@ namespace CloudStorage {
 		/// <summary>The digest (algorithm "sha1", "md5", "sha256") of the file at path, else of data, else of
 		/// the body; hex (upper-case when upper) or base64.</summary>
 		public void ComputeDigest(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) {
-			byte[] bytes = !string.IsNullOrEmpty(path) ? File.ReadAllBytes(path) : data != null && data.Length() > 0 ? data.ToArray() : body == null ? StringUtil.pkc : body.ToArray();
+			byte[] bytes = !string.IsNullOrEmpty(path) ? File.ReadAllBytes(path) : data != null && data.Length() > 0 ? data.ToArray() : body == null ? StringUtil.EmptyBytes : body.ToArray();
 			using (System.Security.Cryptography.HashAlgorithm h = algorithm == "md5" ? (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.MD5.Create()
 				: algorithm == "sha256" ? System.Security.Cryptography.SHA256.Create() : (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.SHA1.Create()) {
 				byte[] digest = h.ComputeHash(bytes);
@@ -157,7 +157,7 @@ namespace CloudStorage {
 			return false;
 		}
 		public void ClearParams() { pendingParams.Clear(); }
-		public void ClearPostData() { postData = StringUtil.pkc; }
+		public void ClearPostData() { postData = StringUtil.EmptyBytes; }
 
 		// ---- checks and text helpers ----
 		/// <summary>Refuses an empty (or, with trim, blank) value with the message.</summary>
@@ -229,7 +229,7 @@ namespace CloudStorage {
 		// ---- the request ----
 		public void SetRequestUrl(string url) { nextUrl = url ?? ""; }
 		public void SetPostData(byte[] data, int offset, int length) {
-			if (data == null || length <= 0) { postData = StringUtil.pkc; return; }
+			if (data == null || length <= 0) { postData = StringUtil.EmptyBytes; return; }
 			postData = new byte[length];
 			Array.Copy(data, offset, postData, 0, length);
 		}

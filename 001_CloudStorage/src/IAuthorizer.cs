@@ -34,7 +34,7 @@ namespace CloudStorage {
 		private ProxySettings proxy = new ProxySettings();
 		private string requestHeaderText = "";
 		private string authorization = "";
-		private byte[] requestData = StringUtil.pkc;
+		private byte[] requestData = StringUtil.EmptyBytes;
 		private long contentLength = -1;
 		private int followRedirects = 1;
 		private int bufferSize = 65536;
@@ -44,11 +44,11 @@ namespace CloudStorage {
 		private int statusCode;
 		private string responseHeaders = "";
 		private WebHeaderCollection responseHeaderList = new WebHeaderCollection();
-		private byte[] responseBody = StringUtil.pkc;
+		private byte[] responseBody = StringUtil.EmptyBytes;
 		protected internal TextBuffer localFile = new TextBuffer();
 		protected internal Stream2 uploadStream;
 		protected internal Stream2 downloadStream;
-		protected internal byte[] transferredRequestHeaders = StringUtil.pkc;
+		protected internal byte[] transferredRequestHeaders = StringUtil.EmptyBytes;
 		protected internal ByteBuffer transferredRequestBody = new ByteBuffer();
 		private bool transferredRequest;
 		private Certificate2 serverCertificate;
@@ -85,7 +85,7 @@ namespace CloudStorage {
 		public string GetRequestHeaderText() { return requestHeaderText; }
 		public void SetAuthorization(string value) { authorization = value ?? ""; }
 		public string GetAuthorization() { return authorization; }
-		public void SetRequestData(byte[] data) { requestData = data ?? StringUtil.pkc; contentLength = requestData.Length; }
+		public void SetRequestData(byte[] data) { requestData = data ?? StringUtil.EmptyBytes; contentLength = requestData.Length; }
 		public void SetContentLength(long length) { contentLength = length; }
 		public void SetFollowRedirects(int value) { followRedirects = value; }
 		public void SetBufferSize(int value) { bufferSize = Math.Max(1024, value); }
@@ -125,7 +125,7 @@ namespace CloudStorage {
 		/// redirects) throws ServiceException with the status code.</summary>
 		public void Send(string method, string url) {
 			aborted = false;
-			statusLine = ""; statusCode = 0; responseHeaders = ""; responseBody = StringUtil.pkc;
+			statusLine = ""; statusCode = 0; responseHeaders = ""; responseBody = StringUtil.EmptyBytes;
 			responseHeaderList = new WebHeaderCollection();
 			HttpWebRequest req = (HttpWebRequest)WebRequest.Create(url);
 			req.Method = method;

@@ -324,8 +324,8 @@ internal sealed class MarkupReader : StringUtil {
   public void AddNamespace(string declaration) {
     int colon = declaration.IndexOf(":", System.StringComparison.Ordinal);
     if (colon > -1) {
-      String prefix = ByteArrayHelper.jx(declaration, 0, colon);
-      String uri = ByteArrayHelper.eM(declaration, colon + 1);
+      String prefix = ByteArrayHelper.Substring(declaration, 0, colon);
+      String uri = ByteArrayHelper.SubstringFrom(declaration, colon + 1);
       NamespaceBinding binding = new NamespaceBinding(uri, prefix);
       if (collectNamespaceDecls) namespaceDecls.Add(binding);
 
@@ -437,7 +437,7 @@ internal sealed class MarkupReader : StringUtil {
 
     buffer = new StringBuilder();
 
-    this.W("utf-8");
+    this.SetCharset("utf-8");
   }
 
   // find an attribute w/ the given namespace (specified using prefix:name)
@@ -611,7 +611,7 @@ internal sealed class MarkupReader : StringUtil {
     currentXPath = "";
     cachedXPath = "";
     cachedXPathNode = null;
-    J(null);
+    SetPendingError(null);
   }
 
   // signal call from direct call to setReparse(true)
@@ -711,7 +711,7 @@ internal sealed class MarkupReader : StringUtil {
     //special parse code for xpath.
     if (xpath.StartsWith("/", System.StringComparison.Ordinal)) {
       absolute = true;
-      xpath = ByteArrayHelper.eM(xpath, 1);
+      xpath = ByteArrayHelper.SubstringFrom(xpath, 1);
     }
 
     ParseNode node = null;
@@ -876,7 +876,7 @@ internal sealed class MarkupReader : StringUtil {
     } else if (length > 0 && source[start] == '#') {
       try {
         if (source[start+1] == 'x') {
-          output.Append((char)ByteArrayHelper.po(source.ToString(start+2, end-(start+2))));
+          output.Append((char)ByteArrayHelper.ParseInt(source.ToString(start+2, end-(start+2))));
         } else {
           output.Append((char)int.Parse(source.ToString(start+1, end-(start+1))));
         }
@@ -895,7 +895,7 @@ internal sealed class MarkupReader : StringUtil {
     // the actual terminator, so "&x " yields "&x".
     if (result.GetLength()==0) {
       string name = this.GetTextRange(entityStart, entityEnd);
-      if (!IsLenient() && ByteArrayHelper.pR(name)) throw (new ServiceException(204, "Unescaped character " + buffer[entityStart-1] + " in the XML"));
+      if (!IsLenient() && ByteArrayHelper.IsNullOrEmpty(name)) throw (new ServiceException(204, "Unescaped character " + buffer[entityStart-1] + " in the XML"));
       result.Append('&');
       result.Append(name);
       if (terminator == ';') result.Append(terminator);
@@ -934,7 +934,7 @@ internal sealed class MarkupReader : StringUtil {
       string prefix = "";
       int colon = attributeName.IndexOf(":", System.StringComparison.Ordinal);
       // A plain "xmlns" leaves prefix empty and binds the default namespace.
-      if (colon > 0) prefix = ByteArrayHelper.eM(attributeName, colon + 1);
+      if (colon > 0) prefix = ByteArrayHelper.SubstringFrom(attributeName, colon + 1);
       string uri = this.GetNameText();
       NamespaceBinding binding = new NamespaceBinding(uri, prefix);
       if (collectNamespaceDecls) {
@@ -981,7 +981,7 @@ internal sealed class MarkupReader : StringUtil {
   /// start tags are read as text.
   /// </summary>
   private void StartElement(bool isEmpty) {
-    if (elementName.Length == 6 && ByteArrayHelper.ea("SCRIPT", elementName)) {
+    if (elementName.Length == 6 && ByteArrayHelper.AreEqual("SCRIPT", elementName)) {
       inScript = true;
     }
     if (buildTree || strictMode) {
@@ -1017,7 +1017,7 @@ internal sealed class MarkupReader : StringUtil {
 
     String tagName = (isEmpty) ? elementName : nameAtomizer.J(buffer, tokenStart, tokenEnd);
 
-    if (inScript && ByteArrayHelper.ea(tagName, "SCRIPT")) {
+    if (inScript && ByteArrayHelper.AreEqual(tagName, "SCRIPT")) {
       inScript = false;
     }
 
@@ -1101,13 +1101,13 @@ internal sealed class MarkupReader : StringUtil {
     if (tokenStart < tokenEnd) text = this.GetTextRange(tokenStart, tokenEnd); else text = "";
     int space = text.IndexOf(" ", System.StringComparison.Ordinal);
     if (space > -1) {
-      string declaration = ByteArrayHelper.eM(text, space + 1);
+      string declaration = ByteArrayHelper.SubstringFrom(text, space + 1);
       PatternMatch match = declarationAttributePattern.v(declaration);
       if (match.x()) {
         do {
           string name = match.C(1);
           string value = match.C(3);
-          if (ByteArrayHelper.ea(name, "encoding")) {
+          if (ByteArrayHelper.AreEqual(name, "encoding")) {
             this.encoding = value;
           }
           if (isStreaming) {
@@ -1181,8 +1181,8 @@ internal sealed class MarkupReader : StringUtil {
     int colon = qualifiedName.IndexOf(':');
     string localName, prefix;
     if (colon > 0) {
-      localName = ByteArrayHelper.eM(qualifiedName, colon + 1);
-      prefix = ByteArrayHelper.jx(qualifiedName, 0, colon);
+      localName = ByteArrayHelper.SubstringFrom(qualifiedName, colon + 1);
+      prefix = ByteArrayHelper.Substring(qualifiedName, 0, colon);
     } else {
       localName = qualifiedName;
       prefix = "";
@@ -1231,7 +1231,7 @@ internal sealed class MarkupReader : StringUtil {
   private string StripPrefix(string name) {
     int colon = name.IndexOf(':');
     if (colon > 0) {
-      return ByteArrayHelper.eM(name, colon + 1);
+      return ByteArrayHelper.SubstringFrom(name, colon + 1);
     }
     return name;
   }
@@ -1282,12 +1282,12 @@ internal sealed class MarkupReader : StringUtil {
 
     int colon = qualifiedName.IndexOf(':');
     if (colon > 0) {
-      prefix = ByteArrayHelper.jx(qualifiedName, 0, colon);
+      prefix = ByteArrayHelper.Substring(qualifiedName, 0, colon);
       // The "xml" prefix is predefined and never looked up.
       if (prefix.Equals("xml")) {
         namespaceUri = "http://www.w3.org/XML/1998/namespace";
       }
-      localName = ByteArrayHelper.eM(qualifiedName, colon + 1);
+      localName = ByteArrayHelper.SubstringFrom(qualifiedName, colon + 1);
     }
 
     if (namespaceUri.Length == 0) namespaceUri = this.LookupAttributeNamespace(prefix);

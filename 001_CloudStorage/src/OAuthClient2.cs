@@ -12,7 +12,7 @@ namespace CloudStorage {
 		private bool automaticRefresh = true;
 		private bool forceRefresh = false;
 		private int certStoreType = 0;
-		private byte[] certStore = StringUtil.pkc;
+		private byte[] certStore = StringUtil.EmptyBytes;
 		private string certStorePassword = "";
 		private string certSubject = "";
 
@@ -31,7 +31,7 @@ namespace CloudStorage {
 		}
 
 		public bool HasAccessToken() {
-			return !ByteArrayHelper.pR(profile.GetPlatform());
+			return !ByteArrayHelper.IsNullOrEmpty(profile.GetPlatform());
 		}
 
 		public bool IsAutomaticRefresh() {
@@ -206,8 +206,8 @@ namespace CloudStorage {
 			} else if (setting.Is("OAuthWebServerCertStore")) {
 				// The certificate is built only when the subject is set, so the store, password
 				// and type must be set before the subject.
-				if (setting.IsGet()) return ByteArrayHelper.pV(certStore);
-				certStore = ByteArrayHelper.pY(setting.GetValue());
+				if (setting.IsGet()) return ByteArrayHelper.GetUtf8String(certStore);
+				certStore = ByteArrayHelper.EncodeText(setting.GetValue());
 			} else if (setting.Is("OAuthWebServerCertStorePassword")) {
 				if (setting.IsGet()) return certStorePassword;
 				certStorePassword = setting.GetValue();

@@ -9,7 +9,7 @@ namespace CloudStorage {
 	/// <summary>A private key: RSA parameters (Rsa) or, for other algorithms, its PKCS#8 encoding.</summary>
 	internal sealed class PrivateKeyInfo {
 		public RSAParameters? Rsa;
-		public byte[] Pkcs8 = Constants.j;
+		public byte[] Pkcs8 = Constants.NoBytes;
 		public string Algorithm = "";
 		private string name = "";
 		/// <summary>Sets the key's name (its key container).</summary>
@@ -85,7 +85,7 @@ namespace CloudStorage {
 
 		/// <summary>Loads store data (or the file it names) with its password.</summary>
 		public void Load(byte[] data, string password) {
-			data = data ?? Constants.j;
+			data = data ?? Constants.NoBytes;
 			string text = data.Length < 4096 ? Encoding.UTF8.GetString(data).Trim() : "";
 			if (text.Length > 0 && text.IndexOf('\n') < 0 && text.IndexOf("-----", StringComparison.Ordinal) < 0 && File.Exists(text)) { LoadFile(text, password); return; }
 			Parse(data, password);

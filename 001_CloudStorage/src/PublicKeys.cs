@@ -188,7 +188,7 @@ namespace CloudStorage {
 	/// network order (C loads, n/D/I read 1, 2 and 3 bytes, fj reads bytes, o is the position).</summary>
 	internal sealed class SshWriter {
 		private readonly MemoryStream buffer = new MemoryStream();
-		private byte[] input = Constants.j;
+		private byte[] input = Constants.NoBytes;
 		private int position;
 		/// <summary>Writes a string.</summary>
 		public void fG(string text) { fv(Encoding.UTF8.GetBytes(text ?? "")); }
@@ -201,7 +201,7 @@ namespace CloudStorage {
 		public byte[] K() { return buffer.ToArray(); }
 
 		/// <summary>Loads data to read.</summary>
-		public void C(byte[] data) { input = data ?? Constants.j; position = 0; }
+		public void C(byte[] data) { input = data ?? Constants.NoBytes; position = 0; }
 		private void Need(int count) { if (count < 0 || position + count > input.Length) throw new ApiException(-1, "Read past the end of the data."); }
 		public int n() { Need(1); return input[position++]; }
 		public int D() { Need(2); int r = input[position] << 8 | input[position + 1]; position += 2; return r; }

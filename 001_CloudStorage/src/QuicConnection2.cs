@@ -227,7 +227,7 @@ namespace CloudStorage
             // is reset to 0 before throwing so the error is raised once.
             if (idleTimeoutMs > 0 && this.lastActivityTick > 0)
             {
-                if (idleTimeoutMs + this.lastActivityTick < ArrayUtil.p())
+                if (idleTimeoutMs + this.lastActivityTick < ArrayUtil.NowMilliseconds())
                 {
                     this.lastActivityTick = 0;
                     throw new ServiceException(1005, "Idle timeout");
@@ -351,14 +351,14 @@ namespace CloudStorage
                             // remaining bytes.
                             if (packetType == 224 && !this.tls.J())
                             {
-                                queuedHandshakePackets.Add(ByteArrayHelper.b(datagram));
+                                queuedHandshakePackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing handshake packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
 
                             if (packetType == 64 && !this.tls.S())
                             {
-                                queuedAppPackets.Add(ByteArrayHelper.b(datagram));
+                                queuedAppPackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing app packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
@@ -381,7 +381,7 @@ namespace CloudStorage
             }
             catch (System.Exception error)
             {
-                J(error);
+                SetPendingError(error);
             }
         }
         private void PerformAction(int action)
@@ -398,11 +398,11 @@ namespace CloudStorage
                         ResetState();
                         // Connect deadline: ConnectionTimeout first, then the base timeout
                         // setting, otherwise 60 s.
-                        long deadline = ArrayUtil.p() + 60000;
+                        long deadline = ArrayUtil.NowMilliseconds() + 60000;
                         if (connectionTimeoutSeconds > 0)
-                            deadline = ArrayUtil.p() + connectionTimeoutSeconds * 1000;
+                            deadline = ArrayUtil.NowMilliseconds() + connectionTimeoutSeconds * 1000;
                         else if (((ITimeoutSettings)this).C() > 0)
-                            deadline = ArrayUtil.p() + ((ITimeoutSettings)this).C() * 1000;
+                            deadline = ArrayUtil.NowMilliseconds() + ((ITimeoutSettings)this).C() * 1000;
                         state = 1;
                         // The sender thread is started only when the base lifecycle check reports
                         // false.
@@ -415,7 +415,7 @@ namespace CloudStorage
                         SendHandshakeData(null);
                         // Blocks inside syncLock while the sender thread and receive path drive
                         // the handshake. Ok() is relied on to yield so other work can progress.
-                        while (!this.IsConnected() && ArrayUtil.p() < deadline)
+                        while (!this.IsConnected() && ArrayUtil.NowMilliseconds() < deadline)
                             this.Ok();
                         if (!this.IsConnected())
                             throw new ServiceException(201, "Connection timeout");
@@ -543,8 +543,8 @@ namespace CloudStorage
                 long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().O);
                 if (maxCloseDelaySeconds >= 0 && delay > maxCloseDelaySeconds * 1000)
                     delay = maxCloseDelaySeconds * 1000;
-                long deadline = delay + ArrayUtil.p();
-                while (ArrayUtil.p() < deadline)
+                long deadline = delay + ArrayUtil.NowMilliseconds();
+                while (ArrayUtil.NowMilliseconds() < deadline)
                     this.Ok();
             }
             finally
@@ -568,7 +568,7 @@ namespace CloudStorage
                 }
 
                 state = 7;
-                this.OnClosed((int)closeFrame.J, ByteArrayHelper.pd(closeFrame.C));
+                this.OnClosed((int)closeFrame.J, ByteArrayHelper.DecodeText(closeFrame.C));
             }
         }
 
@@ -666,7 +666,7 @@ namespace CloudStorage
                             handshakeAcked = true;
                         }
 
-                        ackTracker.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, ArrayUtil.p());
+                        ackTracker.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, ArrayUtil.NowMilliseconds());
                         break;
                     case 3:
                         RaiseError(1999, "Receive unsupported frame: ACK_ECN");
@@ -934,7 +934,7 @@ namespace CloudStorage
             // only when an idle timeout was negotiated.
             if (idleTimeoutMs > 0)
             {
-                this.lastActivityTick = ArrayUtil.p();
+                this.lastActivityTick = ArrayUtil.NowMilliseconds();
                 lastSendTick = this.lastActivityTick;
             }
         }
@@ -1052,7 +1052,7 @@ namespace CloudStorage
                     // remaining 500 → probe sent.
                     if (!sent && idleTimeoutMs > 0 && this.lastActivityTick > 0 && keepAlive)
                     {
-                        long remaining = idleTimeoutMs + this.lastActivityTick - ArrayUtil.p();
+                        long remaining = idleTimeoutMs + this.lastActivityTick - ArrayUtil.NowMilliseconds();
                         if (remaining > 0 && remaining < 1000)
                         {
                             sent = this.SendForLevel(2, true);
@@ -1085,7 +1085,7 @@ namespace CloudStorage
 
             // Waits until the loss-detection timer, capped at 20 ms; with no timer armed it waits
             // 20 ms. Before the handshake is done it returns 0, so the loop spins without waiting.
-            return System.Math.Min(20, (int)(ArrayUtil.p() - timer));
+            return System.Math.Min(20, (int)(ArrayUtil.NowMilliseconds() - timer));
         }
         private bool SendForLevel(int level, bool force)
         {
@@ -1367,7 +1367,7 @@ namespace CloudStorage
         private void CheckAckTimer()
         {
             long deadline = ackTracker.lossDetectionTimer;
-            if (deadline > 0 && ArrayUtil.p() > deadline)
+            if (deadline > 0 && ArrayUtil.NowMilliseconds() > deadline)
             {
                 ackTracker.OnLossDetectionTimeout();
             }
@@ -1482,7 +1482,7 @@ namespace CloudStorage
                 // lastSendTick is then cleared so later sends do not.
                 if (lastSendTick > 0 && packet.b())
                 {
-                    this.lastActivityTick = ArrayUtil.p();
+                    this.lastActivityTick = ArrayUtil.NowMilliseconds();
                     lastSendTick = 0;
                 }
             }

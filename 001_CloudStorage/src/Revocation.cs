@@ -12,9 +12,9 @@ namespace CloudStorage {
 	/// v the signature, fnj the revoked serial numbers and p their revocation dates.</summary>
 	internal sealed class CrlInfo {
 		public string IssuerNameHash = "";
-		public byte[] Tbs = Constants.j;
+		public byte[] Tbs = Constants.NoBytes;
 		public string SignatureAlgorithm = "";
-		public byte[] Signature = Constants.j;
+		public byte[] Signature = Constants.NoBytes;
 		public ObjectList2 RevokedSerials = new ObjectList2();
 		public ObjectList2 RevocationDates = new ObjectList2();
 
@@ -149,7 +149,7 @@ namespace CloudStorage {
 
 		private static byte[] Extension(CertEntry c, string oid) {
 			foreach (CertExtension e in c.Extensions()) if (e.GetName() == oid) return e.GetValue();
-			return Constants.j;
+			return Constants.NoBytes;
 		}
 		private static bool IsCa(CertEntry c) {
 			byte[] bc = Extension(c, "2.5.29.19");

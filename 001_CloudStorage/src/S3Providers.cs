@@ -75,8 +75,8 @@ namespace CloudStorage {
 				bool isDir = item[1] == "dir" || item[0].EndsWith("/");
 				string name = restrictToFolder && item[0].StartsWith(prefix) ? item[0].Substring(prefix.Length) : item[0];
 				if (name.Length == 0) continue;
-				if (!isDir) objects.Add(new BucketObject(item[0], ByteArrayHelper.pK(item[2]), item[3]));
-				Item(name.TrimEnd('/'), isDir, ByteArrayHelper.pK(item[2]), item[3], item[0]);
+				if (!isDir) objects.Add(new BucketObject(item[0], ByteArrayHelper.ParseLong(item[2]), item[3]));
+				Item(name.TrimEnd('/'), isDir, ByteArrayHelper.ParseLong(item[2]), item[3], item[0]);
 			}
 		}
 	}

@@ -3,7 +3,7 @@ using System;
 namespace CloudStorage {
 	/// <summary>A TLS session that can be resumed: its id (H), master secret (q), version, suite and host.</summary>
 	internal class SessionState {
-		public byte[] Id = Constants.j, MasterSecret;
+		public byte[] Id = Constants.NoBytes, MasterSecret;
 		public short Version;
 		public int Suite;
 		private string host = "";

@@ -611,12 +611,12 @@ namespace CloudStorage {
                             // set.
                             if (_Retcode == CERT_E_CN_NO_MATCH &&
                                     (schannel_checkmode & NO_SERVERNAME_FLAG) == 0) {
-                                recheck_name = !ByteArrayHelper.pR(local_host_name);
+                                recheck_name = !ByteArrayHelper.IsNullOrEmpty(local_host_name);
                             }
                             if (recheck_name) {
                                 try {
                                     Certificate2 peer_cert = new Certificate2(
-                                        ByteArrayHelper.pY(server_cert_str));
+                                        ByteArrayHelper.EncodeText(server_cert_str));
                                     if (NameMatcher.M(peer_cert.GetSubjectName(), local_host_name)
                                         || NameMatcher.a(peer_cert.GetSubjectAltNamesDecoded(), local_host_name)) {
                                         // The name matched, so the chain is verified again with
@@ -666,7 +666,7 @@ namespace CloudStorage {
                             // revocation still checked. The leaf is the first PEM block, and the
                             // remaining blocks are the intermediates.
                             if (_Retcode == unchecked((int) 0x800B0109) || _Retcode == unchecked((int) 0x800B010A)) {
-                                check_ca_file = !ByteArrayHelper.pR(ca_file);
+                                check_ca_file = !ByteArrayHelper.IsNullOrEmpty(ca_file);
                             }
                             if (check_ca_file) {
                                 int i;
@@ -684,7 +684,7 @@ namespace CloudStorage {
                                         cert_options.v());
                                 bool name_ok = !client_mode1 ||
                                     (schannel_checkmode & NO_SERVERNAME_FLAG) != 0 ||
-                                    ByteArrayHelper.pR(local_host_name) ||
+                                    ByteArrayHelper.IsNullOrEmpty(local_host_name) ||
                                     NameMatcher.M(leaf_cert.GetSubjectName(), local_host_name) ||
                                     NameMatcher.a(leaf_cert.GetSubjectAltNamesDecoded(), local_host_name);
                                 if (err_chain1 == 0 && name_ok) {
@@ -709,7 +709,7 @@ namespace CloudStorage {
                         // the handshake.
                         bool[] secbax = new bool[1] { _Retcode == 0 };
                         event_target.FireSSLServerAuthentication(
-                            ByteArrayHelper.pY(server_cert_str), subject,
+                            ByteArrayHelper.EncodeText(server_cert_str), subject,
                             issuer, status_text, secbax);
                         if (!secbax[0]) {
                             event_target.FireSSLStatus(calling +
@@ -756,8 +756,8 @@ namespace CloudStorage {
                 throw new Exception();
             }
             // The DER bytes are wrapped as a PEM CERTIFICATE block.
-            byte[] rev = ByteArrayHelper.b(ByteArrayHelper.b(encbytes), "CERTIFICATE");
-            return ByteArrayHelper.pV(rev);
+            byte[] rev = ByteArrayHelper.PemEncode(ByteArrayHelper.CopyOf(encbytes), "CERTIFICATE");
+            return ByteArrayHelper.GetUtf8String(rev);
         }
 
         /// <summary>
@@ -1191,9 +1191,9 @@ namespace CloudStorage {
         /// = 9.
         /// </summary>
         private byte[] BuildAlpnExtension() {
-            if (!ByteArrayHelper.pR(alpn)) {
+            if (!ByteArrayHelper.IsNullOrEmpty(alpn)) {
                 ByteBuilder ext_builder = new ByteBuilder();
-                string[] prts = ByteArrayHelper.ev(alpn, ",");
+                string[] prts = ByteArrayHelper.SplitOn(alpn, ",");
                 if (prts.Length == 0) {
                     return null;
                 }
@@ -1203,7 +1203,7 @@ namespace CloudStorage {
                         continue;
                     }
                     list_builder.H((byte) (prts[i].Length & 0xFF));
-                    list_builder.M(ByteArrayHelper.pY(prts[i]));
+                    list_builder.M(ByteArrayHelper.EncodeText(prts[i]));
                 }
                 byte[] ce = list_builder.K();
                 ext_builder.fE(ce.Length + 4 + 2);
@@ -1257,7 +1257,7 @@ namespace CloudStorage {
                             if (alpn_selected.Length > 0) {
                                 alpn_selected = alpn_selected + ",";
                             }
-                            alpn_selected = alpn_selected + ByteArrayHelper.pV(reader.fj(pL));
+                            alpn_selected = alpn_selected + ByteArrayHelper.GetUtf8String(reader.fj(pL));
                             ucProtocol -= pL + 1;
                         }
                     } else {

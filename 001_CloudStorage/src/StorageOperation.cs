@@ -40,8 +40,8 @@ namespace CloudStorage {
 		/// <summary>The current element's text.</summary>
 		public new string S() { return f.Reader.GetAccumulatedText(); }
 		public bool ReadBool() { return string.Equals(S().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
-		public new int C() { return (int)ByteArrayHelper.pK(S().Trim()); }
-		public long ReadLong() { return ByteArrayHelper.pK(S().Trim()); }
+		public new int C() { return (int)ByteArrayHelper.ParseLong(S().Trim()); }
+		public long ReadLong() { return ByteArrayHelper.ParseLong(S().Trim()); }
 		/// <summary>The number of child elements of the current element.</summary>
 		public int CountChildren() { return f.Reader.GetNodeIndex(); }
 		/// <summary>The current element's path (with positions).</summary>
@@ -56,7 +56,7 @@ namespace CloudStorage {
 		public void StartXmlBody() { xmlBody.Start(); }
 		public void WriteElement(string name, string value) { xmlBody.Element(name, value); }
 		public void AddHeaderLong(string header, long value) { AddHeader(header, value.ToString()); }
-		public long ParseLong(string text) { return ByteArrayHelper.pK((text ?? "").Trim()); }
+		public long ParseLong(string text) { return ByteArrayHelper.ParseLong((text ?? "").Trim()); }
 		/// <summary>A new block id (unique within the upload).</summary>
 		public void NewBlockId(TextBuffer blockId) { blockId.SetText(Guid.NewGuid().ToString("N")); }
 		/// <summary>The name of a method code.</summary>

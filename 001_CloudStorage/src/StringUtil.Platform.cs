@@ -4,8 +4,8 @@ namespace CloudStorage {
 	/// <summary>Platform flags of the sync family's root component (certificates and dates).</summary>
 	internal partial class StringUtil {
 		/// <summary>True where the Windows registry and CryptoAPI are missing (not Windows).</summary>
-		public static bool I() { return !X; }
+		public static bool I() { return !IsWindows; }
 		/// <summary>True where the platform offers CNG key storage (Windows Vista or later).</summary>
-		public static bool pki { get { return X && Environment.OSVersion.Version.Major >= 6; } }
+		public static bool HasCngKeyStorage { get { return IsWindows && Environment.OSVersion.Version.Major >= 6; } }
 	}
 }

@@ -8,8 +8,8 @@ namespace CloudStorage {
 
 	/// <summary>Bytes to read from memory.</summary>
 	internal sealed class ByteSource : Stream2 {
-		public ByteSource(byte[] data) : base(new MemoryStream(data ?? StringUtil.pkc, false)) { }
-		public ByteSource(byte[] data, int offset, int count) : base(new MemoryStream(data ?? StringUtil.pkc, offset, count, false)) { }
+		public ByteSource(byte[] data) : base(new MemoryStream(data ?? StringUtil.EmptyBytes, false)) { }
+		public ByteSource(byte[] data, int offset, int count) : base(new MemoryStream(data ?? StringUtil.EmptyBytes, offset, count, false)) { }
 	}
 
 	/// <summary>Bytes written to memory.</summary>

@@ -4,7 +4,7 @@ namespace CloudStorage
 
     sealed class TextCodec : ITimeoutSettings
     {
-        byte[] hmacKey = StringUtil.pkc;
+        byte[] hmacKey = StringUtil.EmptyBytes;
         string hmacAlgorithm = "SHA1";
         int activeOperation = 0;
         internal Stream2 input = null;
@@ -17,8 +17,8 @@ namespace CloudStorage
         protected internal int codecMode = 0;
         string fileName = "";
         string fileMode = "755";
-        byte[] outputBytes = StringUtil.pkc;
-        byte[] encodedBytes = StringUtil.pkc;
+        byte[] outputBytes = StringUtil.EmptyBytes;
+        byte[] encodedBytes = StringUtil.EmptyBytes;
         string sourceFileName = "";
         string targetFileName = "";
         Stream2 savedInput = null;
@@ -73,7 +73,7 @@ namespace CloudStorage
 
         public void Reset()
         {
-            hmacKey = StringUtil.pkc;
+            hmacKey = StringUtil.EmptyBytes;
             hmacAlgorithm = "SHA1";
             activeOperation = 0;
             input = null;
@@ -86,8 +86,8 @@ namespace CloudStorage
             codecMode = 0;
             fileName = "";
             fileMode = "755";
-            outputBytes = StringUtil.pkc;
-            encodedBytes = StringUtil.pkc;
+            outputBytes = StringUtil.EmptyBytes;
+            encodedBytes = StringUtil.EmptyBytes;
             sourceFileName = "";
             targetFileName = "";
             savedInput = null;
@@ -268,13 +268,13 @@ namespace CloudStorage
 
         public void SetEncodedBytes(byte[] data)
         {
-            data = ByteArrayHelper.U(data);
+            data = ByteArrayHelper.CopyAll(data);
             SetEncodedBytes(data, 0, data.Length);
         }
 
         public void SetEncodedBytes(byte[] data, int offset, int count)
         {
-            encodedBytes = ByteArrayHelper.x(data, offset, count);
+            encodedBytes = ByteArrayHelper.Copy(data, offset, count);
         }
 
         public byte[] GetEncodedBytes()
@@ -284,13 +284,13 @@ namespace CloudStorage
 
         public void SetOutputBytes(byte[] data)
         {
-            data = ByteArrayHelper.U(data);
+            data = ByteArrayHelper.CopyAll(data);
             SetOutputBytes(data, 0, data.Length);
         }
 
         public void SetOutputBytes(byte[] data, int offset, int count)
         {
-            outputBytes = ByteArrayHelper.x(data, offset, count);
+            outputBytes = ByteArrayHelper.Copy(data, offset, count);
         }
 
         public byte[] GetOutputBytes()
@@ -325,18 +325,18 @@ namespace CloudStorage
 
         public string GetHmacKey()
         {
-            return ByteArrayHelper.pl(hmacKey);
+            return ByteArrayHelper.GetString(hmacKey);
         }
 
         public void SetHmacKey(string key)
         {
             if (key == null || key.Length == 0)
             {
-                hmacKey = StringUtil.pkc;
+                hmacKey = StringUtil.EmptyBytes;
             }
             else
             {
-                hmacKey = ByteArrayHelper.pM(key);
+                hmacKey = ByteArrayHelper.GetBytes(key);
                 if (hmacKey.Length > 2 && hmacKey[0] == '0' && (hmacKey[1] == 'x' || hmacKey[1] == 'X'))
                 {
                     hmacKey = FromHex(hmacKey, 2, hmacKey.Length - 2);
@@ -398,7 +398,7 @@ namespace CloudStorage
             {
                 read += count;
             }
-            return ByteArrayHelper.jI(readBuffer, 0, read + length);
+            return ByteArrayHelper.RawText(readBuffer, 0, read + length);
         }
 
         internal string ReadUuHeader()
@@ -433,7 +433,7 @@ namespace CloudStorage
                     case 2:
                         if ((pos = text.IndexOf(" ", StringComparison.Ordinal)) != -1)
                         {
-                            fileMode = ByteArrayHelper.jx(text, 0, pos);
+                            fileMode = ByteArrayHelper.Substring(text, 0, pos);
                             state = 3;
                             rest = text.Length - (pos + 1);
                             name = new CharBuffer();
@@ -459,8 +459,8 @@ namespace CloudStorage
                             {
                                 pos -= 1;
                             }
-                            text = HeaderFileName(name.GetText() + ByteArrayHelper.jx(text, 0, pos));
-                            if (fileName.EndsWith(StringUtil.pkh, StringComparison.Ordinal))
+                            text = HeaderFileName(name.GetText() + ByteArrayHelper.Substring(text, 0, pos));
+                            if (fileName.EndsWith(StringUtil.DirectorySeparator, StringComparison.Ordinal))
                             {
                                 fileName += text;
                             }
@@ -472,7 +472,7 @@ namespace CloudStorage
                         }
 
                         int length = text.Length;
-                        name.Append(ByteArrayHelper.jx(text, 0, length - 1));
+                        name.Append(ByteArrayHelper.Substring(text, 0, length - 1));
                         text = ReadHeaderChunk(length - 1, 1);
                         if (text.Length == 1)
                         {
@@ -553,7 +553,7 @@ namespace CloudStorage
 
         void Execute(int operation)
         {
-            lock (pkn)
+            lock (StartLock)
             {
                 if (activeOperation != 0)
                 {
@@ -1446,7 +1446,7 @@ namespace CloudStorage
                     column += 4;
                     if (column == lineLength)
                     {
-                        target.Write(StringUtil.pke);
+                        target.Write(StringUtil.CR);
                         target.Write(StringUtil.f);
                         column = 0;
                     }
@@ -1772,7 +1772,7 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            string text = ByteArrayHelper.pV(collector.r());
+            string text = ByteArrayHelper.GetUtf8String(collector.r());
             int value;
             for (int idx = 0; idx < text.Length; idx++)
             {
@@ -1805,7 +1805,7 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.Write(ByteArrayHelper.eJ(ByteArrayHelper.pl(collector.r()), "ISO-2022-JP"));
+            output.Write(ByteArrayHelper.GetEncodedBytes(ByteArrayHelper.GetString(collector.r()), "ISO-2022-JP"));
         }
 
         internal void DecodeJis()
@@ -1818,12 +1818,12 @@ namespace CloudStorage
                 UpdateProgress();
                 collector.q(buffer, 0, read);
             }
-            output.Write(ByteArrayHelper.pM(ByteArrayHelper.eI(collector.r(), "ISO-2022-JP")));
+            output.Write(ByteArrayHelper.GetBytes(ByteArrayHelper.DecodeBytes(collector.r(), "ISO-2022-JP")));
         }
 
         internal void EncodeUu()
         {
-            output.Write(ByteArrayHelper.pM("begin " + fileMode + " " + fileName + "\r\n"));
+            output.Write(ByteArrayHelper.GetBytes("begin " + fileMode + " " + fileName + "\r\n"));
             int read;
 
             while ((read = input.Read(readBuffer, 0, 45)) != -1)
@@ -1852,7 +1852,7 @@ namespace CloudStorage
                 output.Write(writeBuffer, 0, writeIndex);
             }
 
-            output.Write(ByteArrayHelper.pM("`\r\nend\r\n"));
+            output.Write(ByteArrayHelper.GetBytes("`\r\nend\r\n"));
         }
 
         internal void DecodeUu()
@@ -2101,7 +2101,7 @@ namespace CloudStorage
                     {
                         if (lenient)
                         {
-                            output.Write(ByteArrayHelper.pY("="));
+                            output.Write(ByteArrayHelper.EncodeText("="));
                             output.Write(hex, 0, 1);
                             return;
                         }
@@ -2127,7 +2127,7 @@ namespace CloudStorage
                     {
                         if (lenient)
                         {
-                            output.Write(ByteArrayHelper.pY("="));
+                            output.Write(ByteArrayHelper.EncodeText("="));
                             output.Write(hex);
                         }
                         else {
@@ -2315,7 +2315,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = ByteArrayHelper.pV(collector.r());
+            string text = ByteArrayHelper.GetUtf8String(collector.r());
             CharBuffer result = new CharBuffer();
             CharBuffer entity = new CharBuffer();
 
@@ -2330,30 +2330,30 @@ namespace CloudStorage
                         string name = entity.GetText();                        
                         if (name.StartsWith("#", StringComparison.Ordinal))
                         {
-                            int code = int.Parse(ByteArrayHelper.eM(name, 1));
+                            int code = int.Parse(ByteArrayHelper.SubstringFrom(name, 1));
                             result.Append(FromCodePoint(code));
                         }
-                        else if (ByteArrayHelper.ea(name, "lt"))
+                        else if (ByteArrayHelper.AreEqual(name, "lt"))
                         {
                             result.Append('<');
                         }
-                        else if (ByteArrayHelper.ea(name, "gt"))
+                        else if (ByteArrayHelper.AreEqual(name, "gt"))
                         {
                             result.Append('>');
                         }
-                        else if (ByteArrayHelper.ea(name, "apos"))
+                        else if (ByteArrayHelper.AreEqual(name, "apos"))
                         {
                             result.Append('\'');
                         }
-                        else if (ByteArrayHelper.ea(name, "quot"))
+                        else if (ByteArrayHelper.AreEqual(name, "quot"))
                         {
                             result.Append('\"');
                         }
-                        else if (ByteArrayHelper.ea(name, "amp"))
+                        else if (ByteArrayHelper.AreEqual(name, "amp"))
                         {
                             result.Append('&');
                         }
-                        else if (ByteArrayHelper.ea(name, "gt"))
+                        else if (ByteArrayHelper.AreEqual(name, "gt"))
                         {
                             result.Append('>');
                         }
@@ -2380,7 +2380,7 @@ namespace CloudStorage
 
             if (entity.GetLength() > 0) result.Append(entity.GetText());
 
-            output.Write(TextConverter.T(result.GetText()));
+            output.Write(TextConverter.GetBytes(result.GetText()));
         }
 
         void EncodeXml()
@@ -2395,7 +2395,7 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.C(collector.r());            
+            string text = TextConverter.GetString(collector.r());            
             if (text == null) return;
             CharBuffer result = new CharBuffer(text.Length);
             
@@ -2454,7 +2454,7 @@ namespace CloudStorage
                     }
                 }
             }
-            output.Write(ByteArrayHelper.pM(result.GetText()));
+            output.Write(ByteArrayHelper.GetBytes(result.GetText()));
         }
 
         static int ToCodePoint(char high, char low)
@@ -2475,7 +2475,7 @@ namespace CloudStorage
             while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
-                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, ByteArrayHelper.C(), buffer, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, ByteArrayHelper.DefaultEncoding(), buffer, 0, read);
                 output.Write(converted, 0, converted.Length);
             }
         }
@@ -2487,7 +2487,7 @@ namespace CloudStorage
             while ((read = input.Read(buffer, 0, buffer.Length)) > 0)
             {
                 UpdateProgress();
-                byte[] converted = System.Text.Encoding.Convert(ByteArrayHelper.C(), System.Text.Encoding.UTF8, buffer, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(ByteArrayHelper.DefaultEncoding(), System.Text.Encoding.UTF8, buffer, 0, read);
                 output.Write(converted, 0, converted.Length);
             }
         }
@@ -2504,12 +2504,12 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.C(collector.r());
+            string text = TextConverter.GetString(collector.r());
             if (text == null) return;
             // Encoder
             string encoded = EncodePunycode(text);
 
-            output.Write(TextConverter.T(encoded));
+            output.Write(TextConverter.GetBytes(encoded));
         }
 
         void DecodePunycodeStream()
@@ -2523,16 +2523,16 @@ namespace CloudStorage
                 collector.q(buffer, 0, read);
             }
 
-            string text = TextConverter.C(collector.r());
+            string text = TextConverter.GetString(collector.r());
             if (text == null) return;
 
             string decoded = DecodePunycode(text);            
-            output.Write(TextConverter.T(decoded));
+            output.Write(TextConverter.GetBytes(decoded));
         }
 
         public static string EncodePunycode(string text)
         {
-            if (ByteArrayHelper.pR(text)) return "";
+            if (ByteArrayHelper.IsNullOrEmpty(text)) return "";
 
             TextBuffer result = new TextBuffer();
             int n = 128;
@@ -2593,7 +2593,7 @@ namespace CloudStorage
 
         public static string DecodePunycode(string text)
         {
-            if (ByteArrayHelper.pR(text)) return "";
+            if (ByteArrayHelper.IsNullOrEmpty(text)) return "";
 
             CharBuffer result = new CharBuffer();
             int n = 128;
@@ -2682,7 +2682,7 @@ namespace CloudStorage
             if (text != null)
             {
                 useStreams = false;
-                source = new ByteSource(ByteArrayHelper.pM(text));
+                source = new ByteSource(ByteArrayHelper.GetBytes(text));
             }
             while (true)
             {
@@ -2718,7 +2718,7 @@ namespace CloudStorage
                         {
                             chars.Append((char)(((bytes[j] & 0xff) << 8) | bytes[j + 1] & 0xff));
                         }
-                        if (useStreams) output.Write(ByteArrayHelper.pM(chars.GetText())); else result.Append(chars.GetText());
+                        if (useStreams) output.Write(ByteArrayHelper.GetBytes(chars.GetText())); else result.Append(chars.GetText());
                     }
                 }
                 else
@@ -2759,7 +2759,7 @@ namespace CloudStorage
                     UpdateProgress();
                     collector.q(buffer, 0, read);
                 }
-                source = TextConverter.C(collector.r());
+                source = TextConverter.GetString(collector.r());
                 useStreams = true;
             }
             if (source == null) return result.W();
@@ -2835,7 +2835,7 @@ namespace CloudStorage
 
         private byte[] FlushUtf7(ByteComparer pending, byte[] markers)
         {
-            if (pending == null || pending.K() <= 0) return StringUtil.pkc;
+            if (pending == null || pending.K() <= 0) return StringUtil.EmptyBytes;
             ByteSource source = new ByteSource(pending.r());
             ByteCollector target = new ByteCollector();
             target.Write(markers[0]);
@@ -2857,38 +2857,38 @@ namespace CloudStorage
         {
             try
             {
-                string[] parts = ByteArrayHelper.T(hmacAlgorithm, "-", true);
+                string[] parts = ByteArrayHelper.SplitBy(hmacAlgorithm, "-", true);
 
                 int sizeIndex = 1;
                 string name = null;
-                if (ByteArrayHelper.ea("SHA1", parts[0]))
+                if (ByteArrayHelper.AreEqual("SHA1", parts[0]))
                 {
                     name = "HMACSHA1";
                 }
-                else if (ByteArrayHelper.ea("MD5", parts[0]))
+                else if (ByteArrayHelper.AreEqual("MD5", parts[0]))
                 {
                     name = "HMACMD5";
                 }
-                else if (ByteArrayHelper.ea("RIPEMD160", parts[0]))
+                else if (ByteArrayHelper.AreEqual("RIPEMD160", parts[0]))
                 {
                     name = "HMACRIPEMD160";
                 }
-                else if (ByteArrayHelper.ea("SHA", parts[0]) && parts.Length == 2)
+                else if (ByteArrayHelper.AreEqual("SHA", parts[0]) && parts.Length == 2)
                 {
                     sizeIndex = 2;
-                    if (ByteArrayHelper.ea("224", parts[1]))
+                    if (ByteArrayHelper.AreEqual("224", parts[1]))
                     {
                         name = "HMACSHA224";
                     }
-                    else if (ByteArrayHelper.ea("256", parts[1]))
+                    else if (ByteArrayHelper.AreEqual("256", parts[1]))
                     {
                         name = "HMACSHA256";
                     }
-                    else if (ByteArrayHelper.ea("384", parts[1]))
+                    else if (ByteArrayHelper.AreEqual("384", parts[1]))
                     {
                         name = "HMACSHA384";
                     }
-                    else if (ByteArrayHelper.ea("512", parts[1]))
+                    else if (ByteArrayHelper.AreEqual("512", parts[1]))
                     {
                         name = "HMACSHA512";
                     }
@@ -2947,7 +2947,7 @@ namespace CloudStorage
             string text = "=yend size=" + size.ToString();
             if (crc != null)
             {
-                text += " crc32=" + ByteArrayHelper.n(crc.Oh(), 4, upperCaseHex);
+                text += " crc32=" + ByteArrayHelper.ToHex(crc.Oh(), 4, upperCaseHex);
             }
             return text;
         }
@@ -2959,10 +2959,10 @@ namespace CloudStorage
 
         string YencPartEndLine(long part, long size, CrcState partCrc, CrcState totalCrc)
         {
-            string text = "=yend size=" + size.ToString() + " part=" + part.ToString() + " pcrc32=" + ByteArrayHelper.n(partCrc.Oh(), 4, upperCaseHex);
+            string text = "=yend size=" + size.ToString() + " part=" + part.ToString() + " pcrc32=" + ByteArrayHelper.ToHex(partCrc.Oh(), 4, upperCaseHex);
             if (totalCrc != null)
             {
-                text += " crc32=" + ByteArrayHelper.n(totalCrc.Oh(), 4, upperCaseHex);
+                text += " crc32=" + ByteArrayHelper.ToHex(totalCrc.Oh(), 4, upperCaseHex);
             }
             return text;
         }
@@ -3028,24 +3028,24 @@ namespace CloudStorage
                     while (offset < size)
                     {
                         CrcState partCrc = new CrcState();
-                        output.Write(TextConverter.T(YencBeginLine(part, yencLineLength, size, fileName) + "\r\n"));
+                        output.Write(TextConverter.GetBytes(YencBeginLine(part, yencLineLength, size, fileName) + "\r\n"));
                         long length = (offset + partSize) > size ? (size - offset) : partSize;
-                        output.Write(TextConverter.T(YencPartLine(offset, length) + "\r\n"));
+                        output.Write(TextConverter.GetBytes(YencPartLine(offset, length) + "\r\n"));
 
                         WriteYencData(length, partCrc, totalCrc);
 
                         string trailer = YencPartEndLine(part, length, partCrc, (offset + length == size) ? totalCrc : null) + "\r\n";
-                        output.Write(TextConverter.T(trailer));
+                        output.Write(TextConverter.GetBytes(trailer));
                         offset += length;
                         ++part;
                     }
                 }
                 else
                 { // single part
-                    output.Write(TextConverter.T(YencBeginLine(0, yencLineLength, size, fileName) + "\r\n"));
+                    output.Write(TextConverter.GetBytes(YencBeginLine(0, yencLineLength, size, fileName) + "\r\n"));
                     WriteYencData(size, null, totalCrc);
                     string trailer = YencEndLine(size, totalCrc);
-                    output.Write(TextConverter.T(trailer));
+                    output.Write(TextConverter.GetBytes(trailer));
                 }
             }
             catch (System.Exception ex)
@@ -3076,7 +3076,7 @@ namespace CloudStorage
                     {
                         end = line.Length;
                     }
-                    return (int)Convert.ToUInt32(ByteArrayHelper.jx(line, pos + key.Length, end), 16);
+                    return (int)Convert.ToUInt32(ByteArrayHelper.Substring(line, pos + key.Length, end), 16);
                 }
                 catch (System.Exception)
                 {
@@ -3145,7 +3145,7 @@ namespace CloudStorage
 
                 if (c == -1) /* check EOF */
                 {
-                    trailer = ByteArrayHelper.jI(line, 0, length);
+                    trailer = ByteArrayHelper.RawText(line, 0, length);
                     break;
                 }
 
@@ -3159,14 +3159,14 @@ namespace CloudStorage
                     {
                         continue;
                     }
-                    text = ByteArrayHelper.jI(line, 0, length);
+                    text = ByteArrayHelper.RawText(line, 0, length);
                     switch (state)
                     {
                         case 0x01:
                             ExpectPrefix(text, "=ybegin ");
 
                             int namePos = text.IndexOf(" name=", StringComparison.Ordinal);
-                            fileName = (namePos == -1) ? "" : ByteArrayHelper.eM(text, namePos + 6);
+                            fileName = (namePos == -1) ? "" : ByteArrayHelper.SubstringFrom(text, namePos + 6);
 
                             state = (text.IndexOf(" part=", StringComparison.Ordinal) == -1) ? 0x03 : 0x02;
                             break;

@@ -7,7 +7,7 @@ namespace CloudStorage {
 	/// <summary>The cipher state of one direction of a TLS connection: its suite (J), keys, sequence number and compression.</summary>
 	internal sealed class ConnectionContext2 {
 		public CipherSuiteNames J;
-		public byte[] Key = Constants.j, Iv = Constants.j, MacKey = Constants.j, StaticIv = Constants.j;
+		public byte[] Key = Constants.NoBytes, Iv = Constants.NoBytes, MacKey = Constants.NoBytes, StaticIv = Constants.NoBytes;
 		private readonly bool encrypting;
 		private long sequence;
 		private bool active;
@@ -68,7 +68,7 @@ namespace CloudStorage {
 		public static bool a(short version) { return version == 772 || (version & 0xFF00) == 0x7F00; }
 		/// <summary>A number's bytes without leading zeros.</summary>
 		public static byte[] F(byte[] value) {
-			if (value == null) return Constants.j;
+			if (value == null) return Constants.NoBytes;
 			int i = 0;
 			while (i < value.Length - 1 && value[i] == 0) i++;
 			byte[] r = new byte[value.Length - i];
@@ -149,7 +149,7 @@ namespace CloudStorage {
 		public CipherSuiteNames p(bool ours) {
 			ConnectionContext2 side = ours ? c : iir;
 			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.fW(), false);
-			s.Init(Constants.j, Constants.j, side.MacKey, Constants.j);
+			s.Init(Constants.NoBytes, Constants.NoBytes, side.MacKey, Constants.NoBytes);
 			return s;
 		}
 

@@ -233,7 +233,7 @@ namespace CloudStorage {
 			case "SHA256": return StringUtil2.Vx("3031300d060960864801650304020105000420");
 			case "SHA384": return StringUtil2.Vx("3041300d060960864801650304020205000430");
 			case "SHA512": return StringUtil2.Vx("3051300d060960864801650304020305000440");
-			default: return Constants.j;
+			default: return Constants.NoBytes;
 			}
 		}
 		private static byte[] Pad1(byte[] content, int len) {
@@ -298,10 +298,10 @@ namespace CloudStorage {
 		/// <summary>PKCS#1 v1.5 decryption with the private key (an empty result when the padding is wrong).</summary>
 		public static byte[] Decrypt(RSAParameters key, byte[] data) {
 			byte[] em = PrivateOp(key, TlsMath.Num(data));
-			if (em[0] != 0 || em[1] != 2) return Constants.j;
+			if (em[0] != 0 || em[1] != 2) return Constants.NoBytes;
 			int i = 2;
 			while (i < em.Length && em[i] != 0) i++;
-			if (i >= em.Length) return Constants.j;
+			if (i >= em.Length) return Constants.NoBytes;
 			byte[] r = new byte[em.Length - i - 1];
 			Array.Copy(em, i + 1, r, 0, r.Length);
 			return r;

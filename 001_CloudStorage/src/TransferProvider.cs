@@ -56,7 +56,7 @@ namespace CloudStorage {
 		/// <summary>Sends one request with the given header lines and body; the response stays for the caller.</summary>
 		protected void Call(string method, string url, string headers, byte[] body) {
 			SetRequestHeaderText(headers ?? "");
-			SetRequestData(body ?? StringUtil.pkc);
+			SetRequestData(body ?? StringUtil.EmptyBytes);
 			Send(method, url);
 		}
 
@@ -82,7 +82,7 @@ namespace CloudStorage {
 			else if (localFile.GetLength() > 0) {
 				if (!new FileMaskMatcher(localFile.GetText()).CanRead()) throw new ServiceException(611, "Cannot open file \"" + localFile.GetText() + "\" for reading.");
 				data = File.ReadAllBytes(localFile.GetText());
-			} else data = StringUtil.pkc;
+			} else data = StringUtil.EmptyBytes;
 			if (!IsEncryptionEnabled()) return data;
 			TextBuffer temp = new TextBuffer();
 			CreateTempFile(temp);

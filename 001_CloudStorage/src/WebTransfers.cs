@@ -58,7 +58,7 @@ namespace CloudStorage {
 				if (Uri.UnescapeDataString(href.TrimEnd('/')) == Uri.UnescapeDataString(self)) continue;
 				bool isDir = xml.HasXPathMatch(r + "propstat/prop/resourcetype/collection");
 				string name = href.TrimEnd('/').StartsWith(Uri.UnescapeDataString(self) + "/") ? href.TrimEnd('/').Substring(Uri.UnescapeDataString(self).Length + 1) : href.TrimEnd('/');
-				Item(name, isDir, ByteArrayHelper.pK(Text(r + "propstat/prop/getcontentlength")), Text(r + "propstat/prop/getlastmodified"), href);
+				Item(name, isDir, ByteArrayHelper.ParseLong(Text(r + "propstat/prop/getcontentlength")), Text(r + "propstat/prop/getlastmodified"), href);
 			}
 		}
 		private string Text(string path) { if (!xml.HasXPathMatch(path)) return ""; xml.ValidateXPath(path); return xml.GetAccumulatedText(); }
@@ -100,7 +100,7 @@ namespace CloudStorage {
 			JsonResponseReader j = Json();
 			fileInfo.Exists = true;
 			fileInfo.Name = path;
-			fileInfo.Size = ByteArrayHelper.pK(Field(j, "/json/FileStatus/length"));
+			fileInfo.Size = ByteArrayHelper.ParseLong(Field(j, "/json/FileStatus/length"));
 			fileInfo.Modified = Field(j, "/json/FileStatus/modificationTime");
 			return true;
 		}
@@ -133,9 +133,9 @@ namespace CloudStorage {
 			JsonResponseReader j = Json();
 			for (int i = 1; j.HasPath("/json/FileStatuses/FileStatus/[" + i + "]"); i++) {
 				string item = "/json/FileStatuses/FileStatus/[" + i + "]/";
-				long ms = ByteArrayHelper.pK(Field(j, item + "modificationTime"));
+				long ms = ByteArrayHelper.ParseLong(Field(j, item + "modificationTime"));
 				string modified = DateTimeOffset.FromUnixTimeMilliseconds(ms).UtcDateTime.ToString("yyyy-MM-dd'T'HH:mm:ss'Z'", CultureInfo.InvariantCulture);
-				Item(Field(j, item + "pathSuffix"), Field(j, item + "type") == "DIRECTORY", ByteArrayHelper.pK(Field(j, item + "length")), modified, "");
+				Item(Field(j, item + "pathSuffix"), Field(j, item + "type") == "DIRECTORY", ByteArrayHelper.ParseLong(Field(j, item + "length")), modified, "");
 			}
 		}
 	}
