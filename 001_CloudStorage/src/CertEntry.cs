@@ -121,9 +121,9 @@ namespace CloudStorage {
 			return "";
 		}
 		/// <summary>The SHA-1 hash of the issuer's name (hex).</summary>
-		public string IssuerNameHash() { return StringUtil2.ToHex(StringUtil2.p(7, IssuerDer())).ToUpperInvariant(); }
+		public string IssuerNameHash() { return StringUtil2.ToHex(StringUtil2.Encode(7, IssuerDer())).ToUpperInvariant(); }
 		/// <summary>The SHA-1 thumbprint of the encoding (hex).</summary>
-		public string Thumbprint() { return StringUtil2.ToHex(StringUtil2.p(7, der)).ToUpperInvariant(); }
+		public string Thumbprint() { return StringUtil2.ToHex(StringUtil2.Encode(7, der)).ToUpperInvariant(); }
 
 		private static string DateText(DateTime utc) {
 			return utc.ToLocalTime().ToString("dd-MMM-yyyy HH:mm:ss", new System.Globalization.CultureInfo("en-US"));

@@ -150,7 +150,7 @@ namespace CloudStorage {
 		public static uint Verify(Certificate2 certificate, ObjectList chain, string trusted, string usage, int flags, string expectedHost, string allowedAlgorithms, string[] messages, string[] errors, int options) {
 			var handle = new CertificateHandle(certificate.GetRawBytes());
 			var list = new ObjectList2();
-			foreach (object item in chain) list.Add(item is Certificate2 ? StringUtil2.GetString(StringUtil2.b(((Certificate2)item).GetRawBytes(), "CERTIFICATE")) : item);
+			foreach (object item in chain) list.Add(item is Certificate2 ? StringUtil2.GetString(StringUtil2.DerToPem(((Certificate2)item).GetRawBytes(), "CERTIFICATE")) : item);
 			return ChainValidator.Verify(handle, list, trusted, usage, flags, expectedHost, allowedAlgorithms, messages, errors, options);
 		}
 

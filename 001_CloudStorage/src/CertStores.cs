@@ -41,7 +41,7 @@ namespace CloudStorage {
 				c.Load(certData, "");
 				c.Select("*");
 				CertEntry given = c.Selected();
-				foreach (CertEntry e in container.Entries()) if (given != null && StringUtil2.mg(e.Encoded(), given.Encoded())) return e;
+				foreach (CertEntry e in container.Entries()) if (given != null && StringUtil2.BytesEqual(e.Encoded(), given.Encoded())) return e;
 				return given;
 			}
 			if (!open) return null;
@@ -89,7 +89,7 @@ namespace CloudStorage {
 				chain.Add(new Certificate2(e));
 				CertEntry next = null;
 				foreach (CertEntry c in container.Entries())
-					if (!seen.Contains(c) && StringUtil2.mg(c.SubjectDer(), e.IssuerDer())) { next = c; break; }
+					if (!seen.Contains(c) && StringUtil2.BytesEqual(c.SubjectDer(), e.IssuerDer())) { next = c; break; }
 				e = next;
 			}
 			return chain.ToArray();
@@ -99,12 +99,12 @@ namespace CloudStorage {
 			PrivateKeyInfo key = PrivateKeyOf(handle);
 			if (key == null) return "";
 			byte[] der = key.Pkcs8.Length > 0 ? key.Pkcs8 : PrivateKeyDer(key.Rsa.Value);
-			return StringUtil2.GetString(StringUtil2.b(der, key.Pkcs8.Length > 0 ? "PRIVATE KEY" : "RSA PRIVATE KEY"));
+			return StringUtil2.GetString(StringUtil2.DerToPem(der, key.Pkcs8.Length > 0 ? "PRIVATE KEY" : "RSA PRIVATE KEY"));
 		}
 		/// <summary>The public key (SubjectPublicKeyInfo) as PEM text.</summary>
 		public string PublicKeyPem(string subject, byte[] certData) {
 			PublicKeyInfo key = PublicKeyOf(subject, certData);
-			return key == null ? "" : StringUtil2.GetString(StringUtil2.b(key.Encoded, "PUBLIC KEY"));
+			return key == null ? "" : StringUtil2.GetString(StringUtil2.DerToPem(key.Encoded, "PUBLIC KEY"));
 		}
 		public PublicKeyInfo PublicKeyOf(string subject, byte[] certData) {
 			CertEntry e = FindEntry(subject, certData);
@@ -137,7 +137,7 @@ namespace CloudStorage {
 			var store = SystemStore();
 			store.Open(OpenFlags.ReadOnly);
 			var pem = new StringBuilder();
-			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.GetString(StringUtil2.b(cert.RawData, "CERTIFICATE")));
+			foreach (X509Certificate2 cert in store.Certificates) pem.Append(StringUtil2.GetString(StringUtil2.DerToPem(cert.RawData, "CERTIFICATE")));
 			store.Close();
 			container.Load(StringUtil2.GetBytes(pem.ToString()), "");
 		}
@@ -211,7 +211,7 @@ namespace CloudStorage {
 			for (int i = 0; i < signedData.ChildCount(); i++) {
 				Asn1Node node = signedData.Child(i);
 				if (node.Tag() != 0xa0) continue;
-				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.GetString(StringUtil2.b(node.Child(c).Der, "CERTIFICATE")));
+				for (int c = 0; c < node.ChildCount(); c++) pem.Append(StringUtil2.GetString(StringUtil2.DerToPem(node.Child(c).Der, "CERTIFICATE")));
 			}
 			container.Load(StringUtil2.GetBytes(pem.ToString()), "");
 		}

@@ -200,9 +200,9 @@ namespace CloudStorage {
 			added.Load(certData, dataPassword);
 			added.Select(string.IsNullOrEmpty(subject) ? "*" : subject);
 			CertEntry entry = added.Selected();
-			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.mg(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
+			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly() && e.PrivateKey != null && entry.PrivateKey == null && StringUtil2.BytesEqual(e.PublicKey().Encoded, entry.PublicKey().Encoded)) entry.PrivateKey = e.PrivateKey;
 			Entries().Add(entry);
-			string file = StringUtil2.Vm(storeData).Trim();
+			string file = StringUtil2.RawString(storeData).Trim();
 			if (storeType == 6 && file.Length > 0) {
 				var pem = new StringBuilder();
 				foreach (CertEntry e in Entries()) {
@@ -242,8 +242,8 @@ namespace CloudStorage {
 			storeType = type;
 			storeData = content ?? Constants.NoBytes;
 			password = storePassword ?? "";
-			if (type == 0 || type == 1) store = WinSSL.CertOpenSystemStore(type, StringUtil2.Vm(storeData));
-			else store = Certificates.CertificateUtils.OpenStoreFromBytes(File.Exists(StringUtil2.Vm(storeData)) ? File.ReadAllBytes(StringUtil2.Vm(storeData)) : storeData, password, true);
+			if (type == 0 || type == 1) store = WinSSL.CertOpenSystemStore(type, StringUtil2.RawString(storeData));
+			else store = Certificates.CertificateUtils.OpenStoreFromBytes(File.Exists(StringUtil2.RawString(storeData)) ? File.ReadAllBytes(StringUtil2.RawString(storeData)) : storeData, password, true);
 			if (store == IntPtr.Zero) throw new ApiException(271, "Cannot open certificate store: " + NSSystem.FormatLastError());
 		}
 		public override void CloseStore() {

@@ -32,7 +32,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	private string password = "";
 	private string csp = "Microsoft Base Cryptographic Provider v1.0";
 	private bool replaceKey = false;
-	private byte[] storeContent = StringUtil2.Vo("MY");
+	private byte[] storeContent = StringUtil2.ToRawBytes("MY");
 	private byte[] exportedContent = CharsetHolder.awa;
 	private bool encodeExportedCert = false;
 	private string caCertFilePaths = "/etc/ssl/ca-bundle.pem;/etc/pki/tls/certs/ca-bundle.crt;/etc/ssl/certs/ca-certificates.crt;/etc/pki/tls/cacert.pem";
@@ -136,7 +136,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (v == null)
 			v = "";
 
-		hashedPassword = StringUtil2.S(8, v);
+		hashedPassword = StringUtil2.EncodeToText(8, v);
 	}
 	internal void SetSignatureAlgorithm(string v) {
 		signatureAlgorithm = v != null ? v : "";
@@ -257,7 +257,7 @@ internal sealed class CertificateManager: CharsetHolder {
 				} else {
 					var writer = new DerEncoder();
 					// The flags are encoded into a DER value two bytes wide.
-					writer.Flags = StringUtil2.C(coll.GetInt(), 2);
+					writer.Flags = StringUtil2.ToBigEndian(coll.GetInt(), 2);
 					smime = writer.Encode();
 				}
 				SetExtension("2.5.29.15", smime);
@@ -285,7 +285,7 @@ internal sealed class CertificateManager: CharsetHolder {
 					smime = null;
 				} else {
 					var writer = new DerEncoder();
-					writer.Flags = StringUtil2.C(coll.GetInt(), 2);
+					writer.Flags = StringUtil2.ToBigEndian(coll.GetInt(), 2);
 					smime = writer.Encode();
 				}
 				this.SetExtension("2.5.29.15", smime);
@@ -332,9 +332,9 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("CertIsGenerated") && coll.IsQuery()) {
 			return ((certificate != null) && (certificate.HasPrivateKey())).ToString();
 		} else if (coll.Matches("ExportedCert")) {
-			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.HasBinary(exportedContent) ? StringUtil2.Encode(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
-			return StringUtil2.GetString(StringUtil2.VK(exportedContent) ? StringUtil2.p(8, exportedContent) : exportedContent);
+			return StringUtil2.GetString(StringUtil2.HasBinary(exportedContent) ? StringUtil2.Encode(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("JWKAlgorithm")) {
 			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_alg");
 
@@ -434,8 +434,8 @@ internal sealed class CertificateManager: CharsetHolder {
 				throw new ApiException(202, "Index out of Extensions boundary");
 
 			CustomExtension wE = (CustomExtension)customExtensions.ItemAt(coll.GetIndex());
-			if (coll.IsQuery()) return StringUtil2.VW(wE.Value());
-			wE.ChangeValue(StringUtil2.Vx(coll.GetValue()));
+			if (coll.IsQuery()) return StringUtil2.HexString(wE.Value());
+			wE.ChangeValue(StringUtil2.FromHex(coll.GetValue()));
 		} else if (coll.Matches("X509Algorithm") && coll.IsQuery()) {
 			if (certificate != null)
 				return certificate.KeyThumbprint();
@@ -472,7 +472,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			var parts = StringUtil2.Split(input, ";");
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
-			var certs = new CertificateHandle(20, StringUtil2.Vx(parts[0]), parts[1], "*");
+			var certs = new CertificateHandle(20, StringUtil2.FromHex(parts[0]), parts[1], "*");
 			string resultPath = (string)CollectionUtil.D(certs.Attributes(), "PKCS11_DLL_PATH");
 			int resultId = (int)CollectionUtil.D(certs.Attributes(), "PKCS11_SLOT_ID");
 			return resultPath + ";" + resultId;
@@ -580,12 +580,12 @@ internal sealed class CertificateManager: CharsetHolder {
 					ImportCertificate(pfx, password, sa);
 				}
 				else if (storeType == 2) {
-					var pem = new CertFileStream(StringUtil2.Vm(storeContent));
+					var pem = new CertFileStream(StringUtil2.RawString(storeContent));
 					pem.Write(certData);
 					pem.CloseStream();
 				}
 				else
-					storeContent = StringUtil2.W(certData);
+					storeContent = StringUtil2.CopyAll(certData);
 			}
 			else
 				throw new ApiException(702, "Functionality not available");
@@ -778,7 +778,7 @@ internal sealed class CertificateManager: CharsetHolder {
 							if (cc_indx > 0)
 								json_x5c += ", ";
 
-							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.g(certChain[cc_indx].Encoded(), false));
+							string base64EncodedCertificate = StringUtil2.GetString(StringUtil2.Base64Lines(certChain[cc_indx].Encoded(), false));
 
 							json_x5c += "\"" + base64EncodedCertificate + "\"";
 						}
@@ -817,9 +817,9 @@ internal sealed class CertificateManager: CharsetHolder {
 				LogInfo("Encoding the exported certificate data in Base64 format.");
 
 			if (StringUtil2.EqualsIgnoreCase(_exportFormat, "P7B"))
-				exportedContent = StringUtil2.b(exportedContent, "PKCS7");
+				exportedContent = StringUtil2.DerToPem(exportedContent, "PKCS7");
 			else if (StringUtil2.EqualsIgnoreCase(_exportFormat, "PFX") || StringUtil2.EqualsIgnoreCase(_exportFormat, "PKCS12"))
-				exportedContent = StringUtil2.Y(exportedContent);
+				exportedContent = StringUtil2.Base64Bytes(exportedContent);
 		}
 
 		try {
@@ -930,7 +930,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 			if (requestUsageFlags > 0) {
 				DerEncoder writer = new DerEncoder();
-				writer.Flags = StringUtil2.C(requestUsageFlags, 2);
+				writer.Flags = StringUtil2.ToBigEndian(requestUsageFlags, 2);
 				ExtensionBuilder entry = new ExtensionBuilder();
 				entry.OpenEntry();
 				entry.WriteOid("2.5.29.15");
@@ -982,7 +982,7 @@ internal sealed class CertificateManager: CharsetHolder {
 			}
 
 			CertificateSubject request = ChainValidator.CreateRequest(key, subject, signatureAlgorithm, attributes);
-			return StringUtil2.GetString(StringUtil2.b(request.Der(), "CERTIFICATE REQUEST"));
+			return StringUtil2.GetString(StringUtil2.DerToPem(request.Der(), "CERTIFICATE REQUEST"));
 		}
 		catch (Exception ex) {
 			throw new ApiException(ex, 285, ex.Message);
@@ -1024,7 +1024,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 		// PEM PKCS#7 input is unpacked to its certificate before the import into the current
 		// store.
-		if (ByteBuffer3.StartsWith(sa, StringUtil2.Vu("-----BEGIN PKCS7-----"))) {
+		if (ByteBuffer3.StartsWith(sa, StringUtil2.RawBytes("-----BEGIN PKCS7-----"))) {
 			LogInfo("Decoding signed CSR from PKCS#7 format.");
 
 			Pkcs7CertStore store7 = new Pkcs7CertStore();
@@ -1084,7 +1084,7 @@ internal sealed class CertificateManager: CharsetHolder {
 	private string GetNullTerminatedString(byte[] buffer) {
 		// The string stops at the first zero byte in the buffer.
 		int length = ByteBuffer3.IndexOf(buffer, new byte[1]);
-		return StringUtil2.Y(buffer, 0, length);
+		return StringUtil2.RawChars(buffer, 0, length);
 	}
 
 	internal void EnumerateCngKeys() {
@@ -1132,7 +1132,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		keyType = 1;
 		SetCertificate(null);
 		storeType = 0;
-		storeContent = StringUtil2.Vo("MY");
+		storeContent = StringUtil2.ToRawBytes("MY");
 		password = "";
 		auxiliaryName = "";
 		// Uses the current tick count as a placeholder hashed password, so it is different every
@@ -1185,7 +1185,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (key != null) {
 			string[] names = key.GetSubKeyNames();
 			for (int i = 0; i < names.Length; i++)
-				WriteStoreListEntry(StringUtil2.Vr(names[i]));
+				WriteStoreListEntry(StringUtil2.TrimName(names[i]));
 		}
 	}
 
@@ -1196,7 +1196,7 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (storeType == 20) {
 			Pkcs11Provider provider = new Pkcs11Provider(null, new object());
 			try {
-				provider.Login(StringUtil2.Vm(storeContent), password);
+				provider.Login(StringUtil2.RawString(storeContent), password);
 				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.GetCount(); i++) {
 					CertificateHandle cert = (CertificateHandle)certs.ItemAt(i);
@@ -1490,11 +1490,11 @@ internal sealed class CertificateManager: CharsetHolder {
 		if (logLevel < 3)
 			return;
 
-		if (File.Exists(StringUtil2.Vm(content)))
-			content = ChainValidator.ReadFile(StringUtil2.Vm(content));
+		if (File.Exists(StringUtil2.RawString(content)))
+			content = ChainValidator.ReadFile(StringUtil2.RawString(content));
 
-		if (StringUtil2.VK(content))
-			content = StringUtil2.p(1, content);
+		if (StringUtil2.HasBinary(content))
+			content = StringUtil2.Encode(1, content);
 
 		LogMessage(3, label + ": \n" + StringUtil2.GetString(content), "Certificate Store");
 	}

@@ -52,7 +52,7 @@ namespace CloudStorage {
 		/// <summary>A keyUsage value of flags.</summary>
 		public static byte[] KeyUsageValue(int flags) {
 			var writer = new DerEncoder();
-			writer.Flags = StringUtil2.C(flags, 2);
+			writer.Flags = StringUtil2.ToBigEndian(flags, 2);
 			return writer.Encode();
 		}
 
@@ -147,11 +147,11 @@ namespace CloudStorage {
 		/// <summary>The private key as PEM text (KeyFormat picks PKCS#8 or PKCS#1); a password is not supported.</summary>
 		public static string PrivateKeyPem(PrivateKeyInfo key, string password) {
 			if (!string.IsNullOrEmpty(password)) throw new ApiException(202, "Encrypted private key output is not supported.");
-			if (PrivateKeyFormat == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.b(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
-			return StringUtil2.GetString(StringUtil2.b(Pkcs8Der(key), "PRIVATE KEY"));
+			if (PrivateKeyFormat == 1 && key.Rsa.HasValue) return StringUtil2.GetString(StringUtil2.DerToPem(ICertStore.PrivateKeyDer(key.Rsa.Value), "RSA PRIVATE KEY"));
+			return StringUtil2.GetString(StringUtil2.DerToPem(Pkcs8Der(key), "PRIVATE KEY"));
 		}
 		/// <summary>The public key as PEM text.</summary>
-		public static string PublicKeyPem(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.b(PublicKeyDer(key), "PUBLIC KEY")); }
+		public static string PublicKeyPem(PrivateKeyInfo key) { return StringUtil2.GetString(StringUtil2.DerToPem(PublicKeyDer(key), "PUBLIC KEY")); }
 		/// <summary>The key as text (the CSRKey setting).</summary>
 		public static string KeyText(PrivateKeyInfo key) { return PrivateKeyPem(key, ""); }
 		/// <summary>Reads a PEM (or base64 DER) private key into key.</summary>
@@ -242,7 +242,7 @@ namespace CloudStorage {
 		private static byte[] Certificate(byte[] subjectName, byte[] publicKey, int serial, int validityOffset, int validityDays, byte[] issuerName, PrivateKeyInfo signingKey, List<byte[]> extensions, string signatureAlgorithm) {
 			string hash = HashName(signatureAlgorithm);
 			DateTime from = DateTime.UtcNow.Date.AddDays(validityOffset);
-			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.C(serial, 4)), SignatureAlgorithmDer(hash, signingKey),
+			var tbs = new List<byte[]> { Asn1Node.Encode(0xa0, Asn1Node.Encode(2, new byte[] { 2 })), Int(StringUtil2.ToBigEndian(serial, 4)), SignatureAlgorithmDer(hash, signingKey),
 				issuerName ?? subjectName, Asn1Node.Sequence(Time(from), Time(from.AddDays(validityDays))), subjectName, publicKey };
 			if (extensions != null && extensions.Count > 0) tbs.Add(Asn1Node.Encode(0xa3, Asn1Node.Sequence(extensions.ToArray())));
 			return Signed(Asn1Node.Sequence(tbs.ToArray()), signingKey, hash);
@@ -252,7 +252,7 @@ namespace CloudStorage {
 		public static byte[] Pfx(byte[] certificate, PrivateKeyInfo key, string password) {
 			const int iterations = 2048;
 			byte[] pw = Asn1Node.Concat(Encoding.BigEndianUnicode.GetBytes(password ?? ""), new byte[2]);
-			byte[] keyId = StringUtil2.p(7, certificate);
+			byte[] keyId = StringUtil2.Encode(7, certificate);
 			byte[] attrs = Asn1Node.Encode(0x31, Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.9.21"), Asn1Node.Encode(0x31, Asn1Node.Encode(4, keyId))));
 			Func<byte[], byte[]> data = content => Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.7.1"), Asn1Node.Encode(0xa0, Asn1Node.Encode(4, content)));
 			byte[] certBag = Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.3"),
@@ -270,7 +270,7 @@ namespace CloudStorage {
 						encrypted = t.TransformFinalBlock(plain, 0, plain.Length);
 					}
 				}
-				byte[] shrouded = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.1.3"), Asn1Node.Sequence(Asn1Node.Encode(4, salt), Int(StringUtil2.C(iterations, 4)))),
+				byte[] shrouded = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.1.3"), Asn1Node.Sequence(Asn1Node.Encode(4, salt), Int(StringUtil2.ToBigEndian(iterations, 4)))),
 					Asn1Node.Encode(4, encrypted));
 				safes.Add(data(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.2.840.113549.1.12.10.1.2"), Asn1Node.Encode(0xa0, shrouded), attrs))));
 			}
@@ -280,7 +280,7 @@ namespace CloudStorage {
 			byte[] mac;
 			using (var hmac = new HMACSHA1(Pkcs12Kdf(3, pw, macSalt, iterations, 20))) mac = hmac.ComputeHash(authSafe);
 			byte[] macData = Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }), Asn1Node.Encode(4, mac)),
-				Asn1Node.Encode(4, macSalt), Int(StringUtil2.C(iterations, 4)));
+				Asn1Node.Encode(4, macSalt), Int(StringUtil2.ToBigEndian(iterations, 4)));
 			return Asn1Node.Sequence(Asn1Node.Encode(2, new byte[] { 3 }), data(authSafe), macData);
 		}
 		/// <summary>The PKCS#12 key derivation (RFC 7292 B.2) with SHA-1: purpose 1 key, 2 IV, 3 MAC key.</summary>
@@ -369,7 +369,7 @@ namespace CloudStorage {
 				if (key != null) pem.Append(PrivateKeyPem(key, ""));
 				return StringUtil2.GetBytes(pem.ToString());
 			}
-			case "DER": case "CER": return StringUtil2.W(entry.Encoded());
+			case "DER": case "CER": return StringUtil2.CopyAll(entry.Encoded());
 			case "P7B": case "PKCS7": return Pkcs7(new[] { entry.Encoded() });
 			case "PFX": case "PKCS12":
 				return Pfx(entry.Encoded(), key, password);

@@ -393,7 +393,7 @@ namespace CloudStorage
                 if (crl.RevokedSerials.Count > 0)
                 {
                     // check CRL from each
-                    byte[] certSn = StringUtil2.Vx(Certificate.SerialNumber());
+                    byte[] certSn = StringUtil2.FromHex(Certificate.SerialNumber());
                     for (int j = 0; j < crl.RevokedSerials.Count; j++)
                     {
                         if (ChainValidator.SameSerial((byte[])crl.RevokedSerials[j], certSn))

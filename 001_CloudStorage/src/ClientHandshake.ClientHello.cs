@@ -103,8 +103,8 @@ namespace CloudStorage {
 						// A client group is matched separately against the bvs list and the B
 						// list. MatchedGroups is used when bvp is set and MatchedPeerGroups
 						// otherwise, so a group can land in one, both or neither.
-						string[] ConfiguredGroupNames = StringUtil2.J(bvs, ",", true, false);
-						string[] ConfiguredCipherNames = StringUtil2.J(B, ",", true, false);
+						string[] ConfiguredGroupNames = StringUtil2.SplitBy(bvs, ",", true, false);
+						string[] ConfiguredCipherNames = StringUtil2.SplitBy(B, ",", true, false);
 						for (int GroupLoopIndex = 0; GroupLoopIndex < SupportedGroups.Count; GroupLoopIndex++) {
 							int ClientGroup = (int)SupportedGroups[GroupLoopIndex];
 							for (int ConfiguredGroupIndex = 0; ConfiguredGroupIndex < ConfiguredGroupNames.Length; ConfiguredGroupIndex++) {
@@ -188,7 +188,7 @@ namespace CloudStorage {
 			// The current certificate is passed in single-element arrays so that v can replace any
 			// of its fields. A replacement is applied only when all of hash, subject and key are
 			// non-null and at least one field differs.
-			string CertificateHash = StringUtil2.Vb(bur.StoreData());
+			string CertificateHash = StringUtil2.GetUtf8String(bur.StoreData());
 			int[] CertificateTypes = new int[]
 			{
 				bur.StoreType()

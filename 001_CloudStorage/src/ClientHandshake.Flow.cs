@@ -415,7 +415,7 @@ namespace CloudStorage
                 Engine.cQ("ServerRandom", Engine.bun.iim);
                 // A server random equal to this marker turns the message into a retry request; a
                 // second one in the same session is refused.
-                if (StringUtil2.mg(Engine.bun.iim, HostNameMatcher.HelloRetryRequestRandom))
+                if (StringUtil2.BytesEqual(Engine.bun.iim, HostNameMatcher.HelloRetryRequestRandom))
                 {
                     if (Engine.bun.iiw)
                     {
@@ -506,7 +506,7 @@ namespace CloudStorage
                                     {
                                         GroupMatched = false;
                                         GroupIdValue = Input.ReadInt16();
-                                        GroupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
+                                        GroupNames = StringUtil2.SplitBy("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
                                         for (GroupNameIndex = 0; GroupNameIndex < GroupNames.Length; GroupNameIndex++)
                                         {
                                             if (GroupIdValue == HostNameMatcher.GroupCode(GroupNames[GroupNameIndex]))

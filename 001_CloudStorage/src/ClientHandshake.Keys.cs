@@ -43,13 +43,13 @@ namespace CloudStorage {
             if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
             // Key length comes from p() and IV length from x(), both with an empty context.
-            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
+            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeKey", clientKey);
-            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
+            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeIV", clientIv);
-            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
+            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeKey", serverKey);
-            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
+            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeIV", serverIv);
             byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             // Extracting with the zero block gives the master secret.
@@ -278,7 +278,7 @@ namespace CloudStorage {
                 }
                 this.WriteExtension(extensions, 43, versions.ToArray(), 1);
                 ByteReader groups = new ByteReader(), keyShares = new ByteReader();
-                string[] groupNames = StringUtil2.J(KeyExchangeGroups, ",", true, false);
+                string[] groupNames = StringUtil2.SplitBy(KeyExchangeGroups, ",", true, false);
                 KeyExchanges.Clear();
                 KeyShareGroupIds.Clear();
                 for (int index = 0; index < groupNames.Length; index++) {
@@ -345,7 +345,7 @@ namespace CloudStorage {
             // the curve, point-format and SignatureAlgorithmsLegacy extensions are built instead.
             if (IsVersionFlagSet()) {
                 ByteReader schemes = new ByteReader();
-                string[] schemeNames = StringUtil2.J(SignatureAlgorithms, ",", true, false);
+                string[] schemeNames = StringUtil2.SplitBy(SignatureAlgorithms, ",", true, false);
                 for (int index = 0; index < schemeNames.Length; index++) {
                     schemes.WriteUInt16(HostNameMatcher.SchemeCode(schemeNames[index]));
                 }
@@ -355,7 +355,7 @@ namespace CloudStorage {
                 bool hasEccSuites = CipherSuiteNames.H(this.CipherSuites);
                 if (hasEccSuites) {
                     ByteReader curves = new ByteReader();
-                    string[] curveNames = StringUtil2.J(SupportedGroups, ",", true, false);
+                    string[] curveNames = StringUtil2.SplitBy(SupportedGroups, ",", true, false);
                     for (int index = 0; index < curveNames.Length; index++) {
                         int curveId = HostNameMatcher.GroupCode(curveNames[index]);
                         curves.WriteUInt16(curveId);
@@ -389,7 +389,7 @@ namespace CloudStorage {
                             continue;
                         }
                         protocolList.WriteByte((byte) (protocols[index].Length & 255));
-                        protocolList.Write(StringUtil2.Vu(protocols[index]));
+                        protocolList.Write(StringUtil2.RawBytes(protocols[index]));
                     }
                     byte[] protocolBytes = protocolList.ToArray();
                     extensions.WriteUInt16(16);

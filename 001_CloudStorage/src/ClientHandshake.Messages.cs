@@ -57,7 +57,7 @@ namespace CloudStorage
       {
         // Each handshake message starts with a 1-byte type and a 3-byte big-endian body length, so
         // a complete message spans messageLength + 4 bytes.
-        int messageLength = StringUtil2.I(buffer.CopyRange(buffer.GetPosition() + 1, 3), 0, 3);
+        int messageLength = StringUtil2.ReadBigEndian(buffer.CopyRange(buffer.GetPosition() + 1, 3), 0, 3);
         // A partial message stops the loop; its bytes stay in the buffer and are carried into the
         // next call.
         if (buffer.GetRemaining() < messageLength + 4)
@@ -103,7 +103,7 @@ namespace CloudStorage
       if (groupId == 0)
         await c(50, "Cannot find group id in HELLO_RETRY_REQUEST");
       bool groupFound = false;
-      string[] groupNames = StringUtil2.J("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
+      string[] groupNames = StringUtil2.SplitBy("ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192", ",", true, false);
       for (int nameIndex = 0; nameIndex < groupNames.Length; nameIndex++)
       {
         string groupName = groupNames[nameIndex];

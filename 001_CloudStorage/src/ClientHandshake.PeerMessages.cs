@@ -358,7 +358,7 @@ namespace CloudStorage
                     {
                         // An unknown code is only logged; hashName keeps its earlier default and
                         // verification still runs with it.
-                        ReportSslStatus("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(sigAlgCode));
+                        ReportSslStatus("onServerECDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(sigAlgCode));
                     }
                 }
                 await S(publicKey, reader, hashName, useSha2);
@@ -415,7 +415,7 @@ namespace CloudStorage
                         hashName = "SHA512";
                     else
                     {
-                        ReportSslStatus("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                        ReportSslStatus("onServerDHKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(hashCode));
                     }
                 }
                 await S(signature, reader, hashName, false);

@@ -145,7 +145,7 @@ namespace CloudStorage {
 			// other readers while it is written.
 			if (!(File.Exists(KeyLogFile))) File.Create(KeyLogFile).Close();
 			FileStream stream = File.Open(KeyLogFile, FileMode.Append, FileAccess.Write, FileShare.ReadWrite);
-			byte[] line = StringUtil2.Vu(((label + " ") + (StringUtil2.VW(clientRandom)) + " " + (StringUtil2.VW(secret)) + "\n"));
+			byte[] line = StringUtil2.RawBytes(((label + " ") + (StringUtil2.HexString(clientRandom)) + " " + (StringUtil2.HexString(secret)) + "\n"));
 			stream.Write(line,0,line.Length);
 			stream.Close();
 		}
@@ -166,10 +166,10 @@ namespace CloudStorage {
 		internal static byte[] ParseSignatureAlgorithmList(string value) {
 			// Entries that are not exactly two dash-separated parts, or that name an unknown hash
 			// or signature, are dropped rather than rejected.
-			string[] entries = StringUtil2.J(value, ",", true, true);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, true);
 			ByteBuffer3 result = new ByteBuffer3();
 			for (int index = 0; index < entries.Length; index++) {
-				string[] parts = StringUtil2.J(entries[index], "-", true, true);
+				string[] parts = StringUtil2.SplitBy(entries[index], "-", true, true);
 				if (parts.Length == 2) {
 					int hashCode = -1;
 					int signatureCode = -1;
@@ -370,9 +370,9 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			for (int index = 0; index < entries.Length; index++) {
-				string[] parts = StringUtil2.J(entries[index], "-", true, false);
+				string[] parts = StringUtil2.SplitBy(entries[index], "-", true, false);
 				if (parts.Length != 2) {
 					throw new ApiException(202, "Invalid TLS12SignatureAlgorithms value '" + entries[index] + "'.");
 				}
@@ -391,7 +391,7 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			for (int index = 0; index < entries.Length; index++) {
 				if (!"rsa_pss_sha256,rsa_pss_sha384,rsa_pss_sha512,rsa_pkcs1_sha256,rsa_pkcs1_sha384,rsa_pkcs1_sha512,ecdsa_secp256r1_sha256,ecdsa_secp384r1_sha384,ecdsa_secp521r1_sha512,ed25519,ed448".Contains(entries[index])) {
 					throw new ApiException(202, "Invalid TLS13SignatureAlgorithms value '" + entries[index] + "'.");
@@ -404,7 +404,7 @@ namespace CloudStorage {
 			if (value == null) return "";
 			value = value.Trim();
 			if (value.Length == 0) return "";
-			string[] entries = StringUtil2.J(value, ",", true, false);
+			string[] entries = StringUtil2.SplitBy(value, ",", true, false);
 			// The non-TLS1.3 list accepts only the three ecdhe_secp curves.
 			string allowed = isTls13 ? "ecdhe_x25519,ecdhe_x448,ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1,ffdhe_2048,ffdhe_3072,ffdhe_4096,ffdhe_6144,ffdhe_8192" : "ecdhe_secp256r1,ecdhe_secp384r1,ecdhe_secp521r1";
 			for (int index = 0; index < entries.Length; index++) {

@@ -173,7 +173,7 @@ namespace CloudStorage {
 						// two-byte inner length field. With 3 names, for example, the outer length
 						// is 8 and the list length is 6.
 						ListMessage.WriteUInt16(13);
-						AlgorithmNames = StringUtil2.J(this.Owner.bvr, ",", true, false);
+						AlgorithmNames = StringUtil2.SplitBy(this.Owner.bvr, ",", true, false);
 						ListMessage.WriteUInt16(AlgorithmNames.Length * 2 + 2);
 						ListMessage.WriteUInt16(AlgorithmNames.Length * 2);
 						Index = 0;

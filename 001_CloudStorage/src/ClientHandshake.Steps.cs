@@ -55,7 +55,7 @@ namespace CloudStorage
                 {
                     // An unknown code is only logged, and the default hash chosen earlier stays in
                     // effect.
-                    ReportSslStatus("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.Va(hashCode));
+                    ReportSslStatus("onServerRSAKeyExchange: Unknown hash algorithm value 0x" + StringUtil2.HexOf(hashCode));
                 }
             }
             await S(exponentBytes, input, hashAlgorithm, false);
@@ -110,7 +110,7 @@ namespace CloudStorage
             cQ("ourVerify", ourVerify);
             // On a mismatch, alert level 2 with description 40 is sent before the exception is
             // thrown.
-            if (!StringUtil2.mg(ourVerify, theirVerify))
+            if (!StringUtil2.BytesEqual(ourVerify, theirVerify))
             {
                 await cM(2, 40);
                 throw new ApiException(286, "Could not verify the Finished message received");
@@ -178,7 +178,7 @@ namespace CloudStorage
             if (!cipher.fE())
             {
                 summary = summary + " Hash: " + cipher.fI();
-                summary = summary + " Hash Strength: " + StringUtil2.mk(cipher.T(), 4);
+                summary = summary + " Hash Strength: " + StringUtil2.ToHexBytes(cipher.T(), 4);
             }
             string keyExchangeName = "";
             if (bvp)

@@ -418,7 +418,7 @@ namespace CloudStorage
 				if (validationStatus != HostNameMatcher.ChainOk) {
 					// A failing status code is prefixed in brackets so the host can see it next to
 					// the description.
-					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
+					validationDesc = "[" + StringUtil2.HexOf((int)validationStatus) + "] " + validationDesc;
 				}
 				
 				callbacks.FireSSLServerAuthentication(cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
@@ -443,7 +443,7 @@ namespace CloudStorage
 				};
 				
 				if (validationStatus != HostNameMatcher.ChainOk) {
-					validationDesc = "[" + StringUtil2.Va((int)validationStatus) + "] " + validationDesc;
+					validationDesc = "[" + StringUtil2.HexOf((int)validationStatus) + "] " + validationDesc;
 				}
 				clientEvents.s("", cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
@@ -645,7 +645,7 @@ namespace CloudStorage
 		
 		internal byte[] ApplySequenceNumber(byte[] iv, long sequence)
 		{
-			byte[] nonce = StringUtil2.W(iv);
+			byte[] nonce = StringUtil2.CopyAll(iv);
 			for (int n = 0; n < 8; n++) {
 				// Each of the low 8 bytes of the sequence is XORed into the IV from the end, most
 				// significant first, so the IV must be at least 8 bytes long. For example,
@@ -750,19 +750,19 @@ namespace CloudStorage
 			if (KeyLogFile.Length > 0)
 				AppendToLog("EXPORTER_SECRET", PreviousContext.C, PreviousContext.iis);
 			LogHexDump("context.Tls13_ExportSecret", PreviousContext.iis);
-			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.O);
-			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.iit);
-			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.f);
-			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.Vu("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.W);
 		}
 		
 		private static ObjectList2 FilterSignatureSchemes(CertificateHandle certificate, string schemes)
 		{
-			string[] names = StringUtil2.J(schemes, ",", true, false);
+			string[] names = StringUtil2.SplitBy(schemes, ",", true, false);
 			int[] codes = new int[names.Length];
 			for (int n = 0; n < names.Length; n++) {
 				codes[n] = HostNameMatcher.SchemeCode(names[n]);

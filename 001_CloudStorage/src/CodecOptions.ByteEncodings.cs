@@ -418,7 +418,7 @@ namespace CloudStorage {
 				collected.Append(chunk, 0, read);
 			}
 			// The whole input is held in memory before conversion.
-			OutputStream.Write(StringUtil2.mS(StringUtil2.Vb(collected.ToArray()), "ISO-2022-JP"));
+			OutputStream.Write(StringUtil2.ToCharsetBytes(StringUtil2.GetUtf8String(collected.ToArray()), "ISO-2022-JP"));
 		}
 
 		internal async Task WriteIso2022JpTextAsync() {
@@ -436,7 +436,7 @@ namespace CloudStorage {
 				ReportProgress();
 				collected.Append(chunk, 0, read);
 			}
-			OutputStream.Write(StringUtil2.Vo(StringUtil2.mX(collected.ToArray(), "ISO-2022-JP")));
+			OutputStream.Write(StringUtil2.ToRawBytes(StringUtil2.ToText(collected.ToArray(), "ISO-2022-JP")));
 		}
 
 		internal async Task WriteIso2022JpBytesAsync() {
@@ -444,7 +444,7 @@ namespace CloudStorage {
 		}
 
 		internal void WriteUuencoded() {
-			OutputStream.Write(StringUtil2.Vo("begin " + fileMode + " " + fileName + "\r\n"));
+			OutputStream.Write(StringUtil2.ToRawBytes("begin " + fileMode + " " + fileName + "\r\n"));
 			int read;
 			while (true) {
 				// 45 input bytes fill one line: 60 symbols plus a length character, which is 45 +
@@ -481,7 +481,7 @@ namespace CloudStorage {
 				CurrentBuffer[EndLine++] = (byte)'\n';
 				OutputStream.Write(CurrentBuffer, 0, EndLine);
 			}
-			OutputStream.Write(StringUtil2.Vo("`\r\nend\r\n"));
+			OutputStream.Write(StringUtil2.ToRawBytes("`\r\nend\r\n"));
 		}
 
 		internal async Task WriteUuencodedAsync() {
@@ -711,7 +711,7 @@ namespace CloudStorage {
 					pair[0] = (byte)next;
 					if ((next = Source.ReadByte()) == -1) {
 						if (lenient) {
-							OutputStream.Write(StringUtil2.Vu("="));
+							OutputStream.Write(StringUtil2.RawBytes("="));
 							OutputStream.Write(pair, 0, 1);
 							return;
 						} else {
@@ -731,7 +731,7 @@ namespace CloudStorage {
 						OutputStream.WriteLowByte(value);
 					} else {
 						if (lenient) {
-							OutputStream.Write(StringUtil2.Vu("="));
+							OutputStream.Write(StringUtil2.RawBytes("="));
 							OutputStream.Write(pair);
 						} else {
 							throw new ApiException(1, "Protocol error.");

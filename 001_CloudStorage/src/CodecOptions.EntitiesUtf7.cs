@@ -154,7 +154,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 }
             }
 
-            this.c.Write(StringUtil2.Vo(result.GetText()));
+            this.c.Write(StringUtil2.ToRawBytes(result.GetText()));
         }
     }
 
@@ -222,7 +222,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         if (input != null)
         {
             toOutput = false;
-            reader = new BufferInputStream(StringUtil2.Vo(input));
+            reader = new BufferInputStream(StringUtil2.ToRawBytes(input));
         }
 
         int value;
@@ -268,7 +268,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     for (; index < bytes.Length; index += 2)
                         text.Append((char)((bytes[index] & 0xFF) << 8 | bytes[index + 1] & 0xFF));
                     if (toOutput)
-                        this.c.Write(StringUtil2.Vo(text.GetText()));
+                        this.c.Write(StringUtil2.ToRawBytes(text.GetText()));
                     else
                         decoded.Append(text.GetText());
                     source = null;

@@ -215,7 +215,7 @@ namespace CloudStorage
 
                 if (value == -1)
                 {
-                    trailer = StringUtil2.J(buffer, 0, length);
+                    trailer = StringUtil2.RawText(buffer, 0, length);
                     break;
                 }
 
@@ -234,7 +234,7 @@ namespace CloudStorage
                     continue;
                 }
 
-                line = StringUtil2.J(buffer, 0, length);
+                line = StringUtil2.RawText(buffer, 0, length);
                 switch (phase)
                 {
                     case 1:

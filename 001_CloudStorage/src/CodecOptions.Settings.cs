@@ -108,7 +108,7 @@ namespace CloudStorage {
 			// A result of -1 counts as no new data, so only the kept tail is returned.
 			if (readCount == -1)
 				readCount = 0;
-			return StringUtil2.J(this.O, 0, readCount + count);
+			return StringUtil2.RawText(this.O, 0, readCount + count);
 		}
 
 		internal async Task<string> ParseHeaderAsync() {

@@ -143,7 +143,7 @@ namespace CloudStorage {
                     }
                 }
             }
-            OutputStream.Write(StringUtil2.Vo(encoded.GetText()));
+            OutputStream.Write(StringUtil2.ToRawBytes(encoded.GetText()));
         }
 
         /// <summary>
@@ -188,7 +188,7 @@ namespace CloudStorage {
             int read;
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.K(), chunk, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, StringUtil2.DefaultEncoding(), chunk, 0, read);
                 OutputStream.Write(converted, 0, converted.Length);
             }
         }
@@ -201,7 +201,7 @@ namespace CloudStorage {
             int read;
             while ((read = Source.ReadUpTo(chunk, 0, chunk.Length)) > 0) {
                 ReportProgress();
-                byte[] converted = System.Text.Encoding.Convert(StringUtil2.K(), System.Text.Encoding.UTF8, chunk, 0, read);
+                byte[] converted = System.Text.Encoding.Convert(StringUtil2.DefaultEncoding(), System.Text.Encoding.UTF8, chunk, 0, read);
                 OutputStream.Write(converted, 0, converted.Length);
             }
         }
@@ -445,7 +445,7 @@ namespace CloudStorage {
             bool fromStream = true;
             if ((object)data != null) {
                 fromStream = false;
-                input = new ByteArraySource(StringUtil2.Vo(data));
+                input = new ByteArraySource(StringUtil2.ToRawBytes(data));
             }
             // read base64 data from the input and convert it to UTF-16,
             // also for modified UTF-7.
@@ -477,7 +477,7 @@ namespace CloudStorage {
                         for (int i = 0; i < bytes.Length; i += 2) {
                             chars.Append((char)(((bytes[i] & 0xff) << 8) | (bytes[i + 1] & 0xff)));
                         }
-                        if (fromStream) OutputStream.Write(StringUtil2.Vo(chars.GetText())); else result.Append(chars.GetText());
+                        if (fromStream) OutputStream.Write(StringUtil2.ToRawBytes(chars.GetText())); else result.Append(chars.GetText());
                     }
                 } else if (!inBase64) {
                     // normal char                     
@@ -743,7 +743,7 @@ namespace CloudStorage {
         private string BuildYEndTrailer(long size, Crc32 fullCrc) {
             string trailer = "=yend size=" + size;
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.uf(), 4, isDisposed);
             }
             return trailer;
         }
@@ -763,9 +763,9 @@ namespace CloudStorage {
         private string BuildYEndPartTrailer(long part, long partSize, Crc32 partCrc, Crc32 fullCrc) {
             string trailer = "=yend size=" + partSize +
                 " part=" + part +
-                " pcrc32=" + StringUtil2.W(partCrc.uf(), 4, isDisposed);
+                " pcrc32=" + StringUtil2.FormatHex(partCrc.uf(), 4, isDisposed);
             if (fullCrc != null) {
-                trailer = trailer + " crc32=" + StringUtil2.W(fullCrc.uf(), 4, isDisposed);
+                trailer = trailer + " crc32=" + StringUtil2.FormatHex(fullCrc.uf(), 4, isDisposed);
             }
             return trailer;
         }
@@ -908,7 +908,7 @@ namespace CloudStorage {
                     if (end == -1) {
                         end = line.Length;
                     }
-                    return (int)StringUtil2.VT(StringUtil2.Substring(line, start + head.Length, end));
+                    return (int)StringUtil2.ParseHexLong(StringUtil2.Substring(line, start + head.Length, end));
                 } catch (System.Exception) {
                     throw new ApiException(1, "Protocol error. Trailer line contains an invalid " + head + " value.");
                 }
@@ -1005,7 +1005,7 @@ namespace CloudStorage {
                     throw new ApiException((System.Exception)ex);
                 }
                 if (value == -1) {
-                    trailer = StringUtil2.J(line, 0, length);
+                    trailer = StringUtil2.RawText(line, 0, length);
                     break;
                 }
                 if (value != 13 && value != 10) {
@@ -1015,7 +1015,7 @@ namespace CloudStorage {
                     line[length++] = (byte)value;
                 } else {
                     if (length == 0) continue;
-                    text = StringUtil2.J(line, 0, length);
+                    text = StringUtil2.RawText(line, 0, length);
                     switch (phase) {
                         case 1:
                             this.RequirePrefix(text, "=ybegin ");

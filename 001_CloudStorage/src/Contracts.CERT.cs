@@ -103,7 +103,7 @@ namespace CloudStorage {
 			return name == "RSA_RSA" ? 1 : name == "X957_DSA" ? 2 : name == "IdEcPublicKey" ? 3 : name == "EdDSA" ? 4 : 0;
 		}
 		/// <summary>The thumbprint (SHA-1, hex) of the key.</summary>
-		public string KeyThumbprint() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.p(7, entry.PublicKey().Encoded)); }
+		public string KeyThumbprint() { return entry == null || entry.PublicKey() == null ? "" : StringUtil2.ToHex(StringUtil2.Encode(7, entry.PublicKey().Encoded)); }
 		/// <summary>The key algorithm's name.</summary>
 		public string KeyAlgorithm() { return entry == null ? "" : entry.KeyAlgorithm(); }
 		/// <summary>The certificate and the others of its store as PKCS#7 (P7B) data.</summary>
@@ -118,9 +118,9 @@ namespace CloudStorage {
 			foreach (string pem in CertHelper.SplitPem(extraCertificates ?? "")) pool.Add(new CertEntry(ChainValidator.PemDecode(pem, "CERTIFICATE")));
 			var chain = new List<CertificateHandle> { this };
 			CertEntry current = entry;
-			for (int depth = 0; depth < 10 && current != null && !StringUtil2.mg(current.SubjectDer(), current.IssuerDer()); depth++) {
+			for (int depth = 0; depth < 10 && current != null && !StringUtil2.BytesEqual(current.SubjectDer(), current.IssuerDer()); depth++) {
 				CertEntry next = null;
-				foreach (CertEntry c in pool) if (c != current && !c.IsKeyOnly() && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { next = c; break; }
+				foreach (CertEntry c in pool) if (c != current && !c.IsKeyOnly() && StringUtil2.BytesEqual(c.SubjectDer(), current.IssuerDer())) { next = c; break; }
 				if (next == null) break;
 				chain.Add(new CertificateHandle(next));
 				current = next;
@@ -173,7 +173,7 @@ namespace CloudStorage {
 		private void LoadPkcs11() {
 			var provider = new Pkcs11Provider(null, null);
 			try {
-				string path = StringUtil2.Vm(store).Trim();
+				string path = StringUtil2.RawString(store).Trim();
 				provider.Login(path, password);
 				ObjectList2 certs = provider.Certificates();
 				for (int i = 0; i < certs.GetCount() && entry == null; i++) {
@@ -309,7 +309,7 @@ namespace CloudStorage {
 		/// <summary>The downgrade markers of a TLS 1.3 server's random (to 1.2: Z, to 1.1 or below: ol) and the HelloRetryRequest random (oo).</summary>
 		public static byte[] DowngradeToTls12 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x01 }; } }
 		public static byte[] DowngradeToTls11 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x00 }; } }
-		public static byte[] HelloRetryRequestRandom { get { return StringUtil2.Vx("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
+		public static byte[] HelloRetryRequestRandom { get { return StringUtil2.FromHex("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
 		/// <summary>True for a TLS record content type (change_cipher_spec, alert, handshake, application_data, heartbeat).</summary>
 		public static bool IsContentType(byte contentType) { return contentType >= 20 && contentType <= 24; }
 
@@ -382,9 +382,9 @@ namespace CloudStorage {
 			return VerifyChainAsync(certificate, chain, host, usage, flags, crl, ocsp, trusted, extra, options, false).GetAwaiter().GetResult();
 		}
 		/// <summary>True when two serial numbers are equal (leading zeros aside).</summary>
-		public static bool SameSerial(byte[] a, byte[] b) { return StringUtil2.mg(new KeyNumber(a).Bytes(), new KeyNumber(b).Bytes()); }
+		public static bool SameSerial(byte[] a, byte[] b) { return StringUtil2.BytesEqual(new KeyNumber(a).Bytes(), new KeyNumber(b).Bytes()); }
 		/// <summary>The hash of a distinguished name's text (SHA-1, hex), to compare names.</summary>
-		public static string NameHash(string name) { return StringUtil2.ToHex(StringUtil2.p(7, StringUtil2.GetBytes((name ?? "").Trim().ToUpperInvariant()))); }
+		public static string NameHash(string name) { return StringUtil2.ToHex(StringUtil2.Encode(7, StringUtil2.GetBytes((name ?? "").Trim().ToUpperInvariant()))); }
 		/// <summary>A name's encoding as text (hex), to compare names.</summary>
 		private static string NameHex(byte[] name) { return StringUtil2.ToHex(name); }
 		/// <summary>True when the issuer's key verifies a signature over data.</summary>
@@ -404,7 +404,7 @@ namespace CloudStorage {
 		/// <summary>An extendedKeyUsage value as comma-separated OIDs.</summary>
 		public static string ExtendedKeyUsageText(byte[] data) { return CertHelper.ExtendedKeyUsageText(data); }
 		/// <summary>DER data as PEM text of a certificate.</summary>
-		public static string CertificatePem(byte[] data) { return StringUtil2.GetString(StringUtil2.b(data, "CERTIFICATE")); }
+		public static string CertificatePem(byte[] data) { return StringUtil2.GetString(StringUtil2.DerToPem(data, "CERTIFICATE")); }
 		/// <summary>The DER data of a PEM block with a label.</summary>
 		public static byte[] PemDecode(string text, string label) {
 			string begin = "-----BEGIN " + label + "-----", end = "-----END " + label + "-----";

@@ -669,7 +669,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
               {
                   name.UrlDecode();
                   value.UrlDecode();
-                  if (StringUtil2.VP(value.GetText()))
+                  if (StringUtil2.IsRawUtf8(value.GetText()))
                   {
                       value.SetUtf8FromRaw(value.GetText());
                   }

@@ -179,7 +179,7 @@ namespace CloudStorage {
               // form one bundle; an empty list gives an empty bundle.
               for(this.Index=0;this.Index<this.Certificates.Count;this.Index++) {
                 if(CertificatePem.Length>0) {CertificatePem+="\r\n";}
-                ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.b((byte[])this.Certificates[this.Index],"CERTIFICATE")));
+                ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.DerToPem((byte[])this.Certificates[this.Index],"CERTIFICATE")));
                 CertificatePem+=(string)ParsedCertificates[this.Index];
               }
               CheckRevocation=Owner.bvo.Checks();
@@ -215,13 +215,13 @@ namespace CloudStorage {
             // Any result other than iie is reported as an error. It does not throw here, because g
             // or m below makes the final accept or reject decision.
             if(!(ResultCode==HostNameMatcher.ChainOk)) {
-              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.W((long)ResultCode,4,true)," ",this.Messages[0]});
+              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.FormatHex((long)ResultCode,4,true)," ",this.Messages[0]});
               Owner.ReportSslStatus(ErrorMessage);
               Owner.RaiseAlert(280,ErrorMessage);
               ErrorMessage=null;
             }
             this.IsValid=false;
-            if(Owner.buk)this.IsValid=Owner.g(StringUtil2.Vu(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);else this.IsValid=Owner.m(StringUtil2.Vu(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);
+            if(Owner.buk)this.IsValid=Owner.g(StringUtil2.RawBytes(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);else this.IsValid=Owner.m(StringUtil2.RawBytes(CertificatePem),CertificateChain,ResultCode,this.Messages[0]);
             // A rejected certificate sends alert (2,46) before throwing. The method never returns
             // false: it either returns true or throws.
             if(!this.IsValid) {

@@ -98,7 +98,7 @@ namespace CloudStorage
 		}
 		public byte[] GetEncryptionAlgorithm()
 		{
-			return StringUtil2.Vu(responseText.GetText());
+			return StringUtil2.RawBytes(responseText.GetText());
 		}
 		public ObjectList2 GetRequestPath()
 		{
@@ -401,7 +401,7 @@ namespace CloudStorage
 			{
 				if (request.IsQuery())
 				{
-					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.Vm(tb());
+					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.RawString(tb());
 				}
 				else
 				{
@@ -1399,7 +1399,7 @@ namespace CloudStorage
 			}
 			// The payload hash is taken over the final body, after any data upload or JSON text is
 			// written.
-			LF(StringUtil2.Vu(body.GetText()));
+			LF(StringUtil2.RawBytes(body.GetText()));
 			SignatureBuilder.S(body, payloadHash);
 			if (operation == 8 || operation == 19)
 			{
@@ -1828,11 +1828,11 @@ namespace CloudStorage
 				isJson = IsJsonResponse();
 				if (isJson)
 				{
-					await jsonReader.cM(StringUtil2.Vm(tb()));
+					await jsonReader.cM(StringUtil2.RawString(tb()));
 				}
 				else if (IsXmlResponse())
 				{
-					await xmlParser.jM(StringUtil2.Vm(tb()));
+					await xmlParser.jM(StringUtil2.RawString(tb()));
 				}
 			}
 		}

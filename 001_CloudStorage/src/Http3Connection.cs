@@ -221,7 +221,7 @@ namespace CloudStorage
                     bool finished = false;
                     while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
-                            sender.pJ(StringUtil2.Vm(StringUtil2.v(8, chunk, 0, length, true)), "RequestBody");
+                            sender.pJ(StringUtil2.RawString(StringUtil2.Encode(8, chunk, 0, length, true)), "RequestBody");
                         }
                         var dataFrame = new DataFrame();
                         // A full chunk is sent as it is. A short chunk is first copied down to its
@@ -431,7 +431,7 @@ namespace CloudStorage
                         {
                             // A stream of an unknown type gets no buffer, so every later chunk on
                             // it comes back to this branch and is dropped again.
-                            RaiseError(202, "Unknown Server Initiated Unidirectional Stream: " + streamId + ", ignore the data: " + StringUtil2.VW(data));
+                            RaiseError(202, "Unknown Server Initiated Unidirectional Stream: " + streamId + ", ignore the data: " + StringUtil2.HexString(data));
                             return;
                         }
                         offset++;
@@ -596,7 +596,7 @@ namespace CloudStorage
                     // A content-length header that appears more than once leaves the last value.
                     // Until one is seen, the value stays at -1, which turns off the byte-count
                     // check in IsStreamFinished.
-                    contentLength = StringUtil2.VD((string) headers[i + 1]);
+                    contentLength = StringUtil2.ParseLong((string) headers[i + 1]);
                 }
             }
         }

@@ -95,7 +95,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("TransferredData") && v.IsQuery())
 			{
-				return StringUtil2.Vb(this.tb());
+				return StringUtil2.GetUtf8String(this.tb());
 			}
 			else if (v.Matches("ResetTransferredData") && v.IsQuery())
 			{
@@ -124,7 +124,7 @@ namespace CloudStorage
 			{
 				// This returns "" when c is null; otherwise c is formatted together with the
 				// SecureHeaderFields list in eI.
-				return this.c == null ? "" : this.C(StringUtil2.Vb(this.c), this.eI);
+				return this.c == null ? "" : this.C(StringUtil2.GetUtf8String(this.c), this.eI);
 			}
 			else if (v.Matches("SecureHeaderFields"))
 			{

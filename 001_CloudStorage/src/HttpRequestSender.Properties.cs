@@ -548,8 +548,8 @@ namespace CloudStorage
 
 		private void SetTargetHost(string value)
 		{
-			if (this.encodeHostName && !StringUtil2.VS(value))
-				this.serverHost = StringUtil2.g(value);
+			if (this.encodeHostName && !StringUtil2.IsAscii(value))
+				this.serverHost = StringUtil2.ToAsciiHost(value);
 			else
 				this.serverHost = value;
 		}
@@ -581,7 +581,7 @@ namespace CloudStorage
 
 		public void SetResponseBody(byte[] data)
 		{
-			this.emptyBytes = StringUtil2.W(data);
+			this.emptyBytes = StringUtil2.CopyAll(data);
 		}
 
 		public void AppendBody(byte[] data, int offset, int count)
@@ -624,7 +624,7 @@ namespace CloudStorage
 		{
 			if (this.RequestStream == null)
 				return "";
-			return StringUtil2.Vb(this.RequestStream.ToArray());
+			return StringUtil2.GetUtf8String(this.RequestStream.ToArray());
 		}
 
 		public bool IsDecodingEnabled()
@@ -677,7 +677,7 @@ namespace CloudStorage
 					{
 						scheme = this.ProxySettings.p();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.ProxySettings.k = "Basic " + StringUtil2.q(1, this.ProxySettings.o() + ":" + this.ProxySettings.q());
+						this.ProxySettings.k = "Basic " + StringUtil2.EncodeAs(1, this.ProxySettings.o() + ":" + this.ProxySettings.q());
 					}
 				break;
 				case 1:
@@ -1050,7 +1050,7 @@ namespace CloudStorage
 				// decoded.
 				if (value < 32 && value != 13 && value != 10)
 				{
-					builder.Append("0x" + StringUtil2.mk(value, 1));
+					builder.Append("0x" + StringUtil2.ToHexBytes(value, 1));
 				}
 				else
 				{

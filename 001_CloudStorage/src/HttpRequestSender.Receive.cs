@@ -14,7 +14,7 @@ namespace CloudStorage
         string HeaderValue = (string)((ObjectList2)Input)[1];
         byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
         fqs.l(HeaderBytes).J(CharsetHolder.awe);
-        if (frn >= 3) { pJ(StringUtil2.Vm(HeaderBytes), "ResponseHeaders"); }
+        if (frn >= 3) { pJ(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
         HeaderName = null;
         HeaderValue = null;
@@ -85,7 +85,7 @@ namespace CloudStorage
           }
           if (frn >= 3)
           {
-            pJ(StringUtil2.mH(BodyBuffer, BytesRead), "ResponseBody");
+            pJ(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
           }
           fon = fon + BodyLength;
           // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
@@ -167,7 +167,7 @@ namespace CloudStorage
             if (BytesRead > 0)
             {
               fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
-              string Line = StringUtil2.J(Buffer, 0, BytesRead);
+              string Line = StringUtil2.RawText(Buffer, 0, BytesRead);
               string HeaderName = HeaderParser.q(Line);
               string HeaderValue = HeaderParser.I(Line);
 
@@ -262,7 +262,7 @@ namespace CloudStorage
               {
                 try
                 {
-                  string ChunkLine = StringUtil2.J(Buffer, 0, BytesRead).Trim();
+                  string ChunkLine = StringUtil2.RawText(Buffer, 0, BytesRead).Trim();
                   if (frn >= 3)
                   {
                     pJ(ChunkLine, "ResponseBody");
@@ -316,7 +316,7 @@ namespace CloudStorage
               if (BytesRead > 0)
               {
                 fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
-                string HeaderLine = StringUtil2.J(Buffer, 0, BytesRead);
+                string HeaderLine = StringUtil2.RawText(Buffer, 0, BytesRead);
                 string HeaderKey = HeaderParser.q(HeaderLine);
                 string HeaderText = HeaderParser.I(HeaderLine);
                 pJ("Header: " + HeaderLine, "ResponseHeaders");
@@ -389,7 +389,7 @@ namespace CloudStorage
                 Q = Q + Buffer.Length;
                 if (frn >= 3)
                 {
-                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                  pJ(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
                 if (fol == 1)
                 {
@@ -441,7 +441,7 @@ namespace CloudStorage
                 Q = Q + BytesRead;
                 if (frn >= 3)
                 {
-                  pJ(StringUtil2.mH(Buffer, BytesRead), "ResponseBody");
+                  pJ(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
               }
               await r();

@@ -354,7 +354,7 @@ namespace CloudStorage
 					if (fpf.Length != 0 || acceptHeader.Length != 0)
 					{
 						if (trace) pp("AuthScheme: Basic", "Info");
-						fpg = "Basic " + StringUtil2.q(1, fpf + ":" + acceptHeader);
+						fpg = "Basic " + StringUtil2.EncodeAs(1, fpf + ":" + acceptHeader);
 					}
 					break;
 				case 1:

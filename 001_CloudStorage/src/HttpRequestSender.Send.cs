@@ -158,16 +158,16 @@ namespace CloudStorage
 					{
 						if (frn >= 3)
 						{
-							pJ(StringUtil2.Va(count) + "\r\n", "RequestBody");
+							pJ(StringUtil2.HexOf(count) + "\r\n", "RequestBody");
 						}
 
 						// Each chunk is its size line, then the data, then a line break.
-						await ((FormUploader)this).p(StringUtil2.Va(count) + "\r\n", 1);
+						await ((FormUploader)this).p(StringUtil2.HexOf(count) + "\r\n", 1);
 					}
 
 					if (frn >= 3)
 					{
-						pJ(StringUtil2.S(buffer, 0, count), "RequestBody");
+						pJ(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
 					}
 
 					await ((ChatSession)this).J(buffer, 0, count, 2);
@@ -216,7 +216,7 @@ namespace CloudStorage
 				{
 					if (frn >= 3)
 					{
-						pJ(StringUtil2.Vm(StringUtil2.v(8, buffer, 0, count, true)), "RequestBody");
+						pJ(StringUtil2.RawString(StringUtil2.Encode(8, buffer, 0, count, true)), "RequestBody");
 					}
 
 					await fqf.H(buffer, 0, count, false);
@@ -267,7 +267,7 @@ namespace CloudStorage
 						foj = 2;
 						fol = 1;
 						JB(false);
-						await V(StringUtil2.mS(fpn + "\r\n", ew()), false);
+						await V(StringUtil2.ToCharsetBytes(fpn + "\r\n", ew()), false);
 						oE(CharsetHolder.awa);
 						await oh(true);
 						while (Am() && foj == 2)

@@ -84,7 +84,7 @@ namespace CloudStorage
 
 		public string GetOutputText()
 		{
-			return StringUtil2.Vm(writer.x());
+			return StringUtil2.RawString(writer.x());
 		}
 
 		public int GetErrorCount()

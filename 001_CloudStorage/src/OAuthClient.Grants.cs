@@ -47,7 +47,7 @@ namespace CloudStorage {
 				if (FieldName.Equals("access_token")) {
 					this.StoreAccessToken(Field.I());
 					string[] TokenParts = StringUtil2.Split(this.currentAccessToken,".");
-					if (TokenParts.Length == 3 && StringUtil2.VV(StringUtil2.Vu(TokenParts[1]))) {
+					if (TokenParts.Length == 3 && StringUtil2.IsBase64Url(StringUtil2.RawBytes(TokenParts[1]))) {
 						// The payload segment is base64url without padding, so it is padded back
 						// to a multiple of 4. A 22-char segment gets "==" and a 23-char one gets
 						// "=". A length with remainder 1 is left as is.
@@ -58,7 +58,7 @@ namespace CloudStorage {
 							TokenParts[1] += "=";
 						}
 						try {
-							this.JwtPayload = StringUtil2.GetString(StringUtil2.b(TokenParts[1]));
+							this.JwtPayload = StringUtil2.GetString(StringUtil2.FromBase64Url(TokenParts[1]));
 						} catch (Exception) {
 							// If the payload cannot be decoded, claim parsing is skipped. The
 							// access token set above is still kept.
@@ -204,11 +204,11 @@ namespace CloudStorage {
 			OAuthClient.AddJsonString("alg", this.jwtSignatureAlgorithm, CurrentSegment);
 			if (this.JwtServiceProvider == 1) {
 				CertificateHandle Certificate = new CertificateHandle(this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject);
-				OAuthClient.AddJsonString("x5t", StringUtil2.a(StringUtil2.Vx(Certificate.Thumbprint())), CurrentSegment);
+				OAuthClient.AddJsonString("x5t", StringUtil2.ToBase64Url(StringUtil2.FromHex(Certificate.Thumbprint())), CurrentSegment);
 				Certificate = null;
 			}
 			OAuthClient.EndJson(CurrentSegment);
-			this.jwtAssertion = StringUtil2.W(14, CurrentSegment.GetText());
+			this.jwtAssertion = StringUtil2.EncodeString(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
 			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
@@ -222,11 +222,11 @@ namespace CloudStorage {
 			OAuthClient.AddJsonNumber("exp", IssuedAtSeconds + this.JwtValidityTime, CurrentSegment);
 			OAuthClient.AddJsonString("sub", this.JwtSubject, CurrentSegment);
 			OAuthClient.EndJson(CurrentSegment);
-			this.jwtAssertion += "." + StringUtil2.W(14, CurrentSegment.GetText());
+			this.jwtAssertion += "." + StringUtil2.EncodeString(14, CurrentSegment.GetText());
 			// Only RS256 is accepted. Any other algorithm fails with 814 after the header and
 			// claims are built.
 			if (!string.IsNullOrEmpty(this.jwtSignatureAlgorithm) && StringUtil2.EqualsIgnoreCase(this.jwtSignatureAlgorithm, "RS256")) {
-				this.jwtAssertion += "." + StringUtil2.Vm(StringUtil2.p(14, OAuthClient.SignJwt(this.jwtAssertion, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
+				this.jwtAssertion += "." + StringUtil2.RawString(StringUtil2.Encode(14, OAuthClient.SignJwt(this.jwtAssertion, this.JwtCertStoreType, this.JwtCertStore, this.JwtCertStorePassword, this.JwtCertSubject)));
 			}
 			else {
 				throw new ApiException(814, "Invalid JWT signature algorithm.");

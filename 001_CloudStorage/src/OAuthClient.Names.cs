@@ -265,7 +265,7 @@ namespace CloudStorage {
 		private bool HasNoClientOrServer() { return string.IsNullOrEmpty(clientId) && string.IsNullOrEmpty(serverAuthUrl); }
 		private string ReadServerAuthUrl() { return serverAuthUrl; }
 		private void StoreServerAuthUrl(string value) { serverAuthUrl = value ?? ""; }
-		private string fT(string input) { return StringUtil2.T(input); }
+		private string fT(string input) { return StringUtil2.UrlDecode(input); }
 
 		// The client key of the token cache: grant type, client id, secret, URLs and scope.
 		private string KeyGrantType() { return grantMode.ToString(); }

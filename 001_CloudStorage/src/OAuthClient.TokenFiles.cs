@@ -139,7 +139,7 @@ namespace CloudStorage {
                 if (lines[lineIndex].Length > 0 && currentLine.EndsWith("=", StringComparison.Ordinal)) {
                   lines[lineIndex] += " ";
                 }
-                string[] keyValue = StringUtil2.J(lines[lineIndex], "=", true, true);
+                string[] keyValue = StringUtil2.SplitBy(lines[lineIndex], "=", true, true);
                 // Lines without exactly one key/value pair are logged and skipped instead of
                 // failing the whole load.
                 if (keyValue.Length != 2) {
@@ -236,7 +236,7 @@ namespace CloudStorage {
             string key = accountKey + "OauthToken=" + cachedTokenValues[count * 4] + "\r\nOauthRefreshToken=" + cachedTokenValues[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + cachedTokenValues[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + cachedTokenValues[count * 4 + 3];
             await ar(cacheFile);
             flag = true;
-            await WriteFileAsync(StringUtil2.Vu(key), cacheFile);
+            await WriteFileAsync(StringUtil2.RawBytes(key), cacheFile);
             await ab(cacheFile);
             flag = false;
           } catch (Exception caughtError) {

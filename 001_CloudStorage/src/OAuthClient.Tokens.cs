@@ -66,12 +66,12 @@ internal partial class OAuthClient: HttpRequestSender {
       if (HasNoClientOrServer()) {
         StoreServerAuthUrl("https://oauth.nsoftware.example/oauth");
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
+        string redirect = StringUtil2.ToBase64(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
       else if (!ReadServerAuthUrl().Equals("")) {
         await fi();
-        string redirect = StringUtil2.o(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
+        string redirect = StringUtil2.ToBase64(StringUtil2.GetBytes("http://localhost:" + WebServerPort().ToString()));
         fQ(redirect);
       }
     }
@@ -224,7 +224,7 @@ internal partial class OAuthClient: HttpRequestSender {
     // Any non-zero token type is rejected; only Bearer is accepted.
     if (tokenType != 0) throw new ApiException(806, "Unsupported token type. Only the Bearer token type is allowed.");
     if (EncodeBearerToken)
-        header = "Bearer " + StringUtil2.W(3, currentAccessToken);
+        header = "Bearer " + StringUtil2.EncodeString(3, currentAccessToken);
     else header = "Bearer " + currentAccessToken;
     return header;
   }

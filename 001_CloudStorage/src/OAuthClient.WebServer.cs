@@ -45,7 +45,7 @@ namespace CloudStorage
 					// The AS may return a "key" with no "value".
 					if (pair.Count() == 2)
 					{
-						pair.SetItem(1, StringUtil2.T(pair.Get(1)));
+						pair.SetItem(1, StringUtil2.UrlDecode(pair.Get(1)));
 						this.responseFields.Add(new HttpHeader(pair.Get(0), pair.Get(1), false));
 					}
 				}
@@ -123,7 +123,7 @@ namespace CloudStorage
 					string page = "<!DOCTYPE html>\n<html lang=\"en\">\n    <HEAD>\n      <script>\n          window.onload = function(e) {\n              var url = window.location.href\n              var pos = url.indexOf('#')\n              var para = url.substring(pos + 1)\n              var getUrl = '" + (this.webServer.en() ? "https://" : "http://") + this.webServer.GetLocalHost() + ":" + this.webServer.GetLocalPort() + "/nsoftwareURLFragmentResolver?' + para\n              var http = new(this.XMLHttpRequest || ActiveXObject)('MSXML2.XMLHTTP.3.0');\n              http.open('GET', getUrl, true);\n              http.send(null);\n          }\n      </script>\n    </HEAD>\n    <body><h3 style='color:green;margin:30px'>OAuth Get Authorization Successful!</h3></body>\n</HTML>";
 					string reply = "HTTP/1.1 200 OK\r\nContent-Length: " + page.Length + "\r\nContent-Type: text/html\r\n";
 					reply = reply + "\r\n" + page;
-					await this.webServer.SendDataAsync(connectionId, StringUtil2.Vu(reply));
+					await this.webServer.SendDataAsync(connectionId, StringUtil2.RawBytes(reply));
 					return;
 				}
 			}

@@ -242,12 +242,12 @@ namespace CloudStorage {
                     // match is case-sensitive.
                     if (path.EndsWith(".svg", StringComparison.Ordinal))
                     {
-                        result = StringUtil2.Vm(imageBuffer.ToArray());
+                        result = StringUtil2.RawString(imageBuffer.ToArray());
                     }
                     else
                     {
                         string base64Data;
-                        base64Data = StringUtil2.o(imageBuffer.ToArray());
+                        base64Data = StringUtil2.ToBase64(imageBuffer.ToArray());
                         // Every other local file is labelled image/png whatever its real format.
                         result = ("<img src=\"data:image/png;base64," + (base64Data + "\" />"));
                     }
@@ -516,7 +516,7 @@ namespace CloudStorage {
             try
             {
                 await this.uk();
-                this.GB(String.Concat("Bearer ", StringUtil2.W(3, this.currentAccessToken)));
+                this.GB(String.Concat("Bearer ", StringUtil2.EncodeString(3, this.currentAccessToken)));
                 this.LW("https://api.office.com/discovery/v2.0/me/services");
                 await this.LY(1);
             }

@@ -80,7 +80,7 @@ namespace CloudStorage
 
         override public void Write(String text)
         {
-            this.Write(StringUtil2.K().GetBytes(text));
+            this.Write(StringUtil2.DefaultEncoding().GetBytes(text));
         }
 
         override public void Write(long value)

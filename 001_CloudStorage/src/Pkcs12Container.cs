@@ -192,7 +192,7 @@ namespace CloudStorage {
 				bool matched = false;
 				foreach (CertEntry cert in certs) {
 					RsaPublicKey pub = cert.PublicKey() as RsaPublicKey;
-					if (pub != null && key.Rsa.HasValue && StringUtil2.mg(pub.Modulus().Bytes(), new KeyNumber(key.Rsa.Value.Modulus).Bytes())) { cert.PrivateKey = key; matched = true; }
+					if (pub != null && key.Rsa.HasValue && StringUtil2.BytesEqual(pub.Modulus().Bytes(), new KeyNumber(key.Rsa.Value.Modulus).Bytes())) { cert.PrivateKey = key; matched = true; }
 				}
 				if (!matched && certs.Count == 0) certs.Add(CertEntry.ForKey(key, null));
 			}

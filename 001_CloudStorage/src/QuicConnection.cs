@@ -304,13 +304,13 @@ namespace CloudStorage
 							int packetType = QuicPacket.v(reader);
 							if (packetType == 224 && !tls.J())
 							{
-								pendingHandshakePackets.Add(StringUtil2.W(data));
+								pendingHandshakePackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing handshake packet (" + data.Length + "bytes) for later decryption");
 								break;
 							}
 							if (packetType == 64 && !tls.S())
 							{
-								pendingAppPackets.Add(StringUtil2.W(data));
+								pendingAppPackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing app packet (" + data.Length + "bytes) for later decryption");
 								break;
 							}
@@ -527,7 +527,7 @@ namespace CloudStorage
 				{
 				}
 				connectionState = 7;
-				await SendCloseFrameAsync((int)error.J, StringUtil2.Vm(error.C));
+				await SendCloseFrameAsync((int)error.J, StringUtil2.RawString(error.C));
 			}
 		}
 

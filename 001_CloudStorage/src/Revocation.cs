@@ -65,8 +65,8 @@ namespace CloudStorage {
 			byte[] keyBits = new Asn1Node(issuer.PublicKey().Encoded).Child(1).ContentFrom(1);
 			byte[] certId = Asn1Node.Sequence(
 				Asn1Node.Sequence(Asn1Node.Oid("1.3.14.3.2.26"), new byte[] { 5, 0 }),
-				Asn1Node.Encode(4, StringUtil2.p(7, certificate.IssuerDer())),
-				Asn1Node.Encode(4, StringUtil2.p(7, keyBits)),
+				Asn1Node.Encode(4, StringUtil2.Encode(7, certificate.IssuerDer())),
+				Asn1Node.Encode(4, StringUtil2.Encode(7, keyBits)),
 				Asn1Node.Encode(2, certificate.Serial()));
 			return Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(Asn1Node.Sequence(certId))));
 		}
@@ -134,11 +134,11 @@ namespace CloudStorage {
 			var pool = new List<CertEntry>(chain.Entries());
 			var roots = Roots();
 			for (int depth = 0; depth < 16; depth++) {
-				foreach (CertEntry r in roots) if (StringUtil2.mg(r.Encoded(), current.Encoded())) return 0;
+				foreach (CertEntry r in roots) if (StringUtil2.BytesEqual(r.Encoded(), current.Encoded())) return 0;
 				CertEntry issuer = null;
-				foreach (CertEntry r in roots) if (StringUtil2.mg(r.SubjectDer(), current.IssuerDer()) && Verifies(current, r)) { issuer = r; break; }
+				foreach (CertEntry r in roots) if (StringUtil2.BytesEqual(r.SubjectDer(), current.IssuerDer()) && Verifies(current, r)) { issuer = r; break; }
 				if (issuer != null) return strict && depth > 0 && !IsCa(issuer) ? 4 : 0;
-				foreach (CertEntry c in pool) if (c != current && StringUtil2.mg(c.SubjectDer(), current.IssuerDer())) { issuer = c; break; }
+				foreach (CertEntry c in pool) if (c != current && StringUtil2.BytesEqual(c.SubjectDer(), current.IssuerDer())) { issuer = c; break; }
 				if (issuer == null) return 1;
 				if (!Verifies(current, issuer)) return 2;
 				if (strict && !IsCa(issuer)) return 4;

@@ -17,7 +17,7 @@ namespace CloudStorage {
 		/// <summary>Sets the host the session is for.</summary>
 		public void H(string serverName) { host = serverName ?? ""; }
 		/// <summary>True when the server resumed this session (it echoed its id).</summary>
-		public bool U(byte[] sessionId) { return n() && StringUtil2.mg(Id, sessionId); }
+		public bool U(byte[] sessionId) { return n() && StringUtil2.BytesEqual(Id, sessionId); }
 	}
 
 	/// <summary>A session as a server keeps it for resumption.</summary>

@@ -26,7 +26,7 @@ namespace CloudStorage {
 			for (int i = 0; i < bigEndian.Length; i++) le[i] = bigEndian[bigEndian.Length - 1 - i];
 			return new BigInteger(le);
 		}
-		public static BigInteger Hex(string hex) { return Num(StringUtil2.Vx(hex)); }
+		public static BigInteger Hex(string hex) { return Num(StringUtil2.FromHex(hex)); }
 		/// <summary>The number as exactly size big-endian bytes (size 0: as few as needed).</summary>
 		public static byte[] Bytes(BigInteger v, int size) {
 			byte[] le = v.ToByteArray();
@@ -227,12 +227,12 @@ namespace CloudStorage {
 		/// <summary>The DigestInfo prefix of a hash (empty for MD5SHA1).</summary>
 		private static byte[] DigestInfo(string hash) {
 			switch (hash.ToUpperInvariant().Replace("-", "")) {
-			case "MD5": return StringUtil2.Vx("3020300c06082a864886f70d020505000410");
-			case "SHA1": return StringUtil2.Vx("3021300906052b0e03021a05000414");
-			case "SHA224": return StringUtil2.Vx("302d300d06096086480165030402040500041c");
-			case "SHA256": return StringUtil2.Vx("3031300d060960864801650304020105000420");
-			case "SHA384": return StringUtil2.Vx("3041300d060960864801650304020205000430");
-			case "SHA512": return StringUtil2.Vx("3051300d060960864801650304020305000440");
+			case "MD5": return StringUtil2.FromHex("3020300c06082a864886f70d020505000410");
+			case "SHA1": return StringUtil2.FromHex("3021300906052b0e03021a05000414");
+			case "SHA224": return StringUtil2.FromHex("302d300d06096086480165030402040500041c");
+			case "SHA256": return StringUtil2.FromHex("3031300d060960864801650304020105000420");
+			case "SHA384": return StringUtil2.FromHex("3041300d060960864801650304020205000430");
+			case "SHA512": return StringUtil2.FromHex("3051300d060960864801650304020305000440");
 			default: return Constants.NoBytes;
 			}
 		}
@@ -245,14 +245,14 @@ namespace CloudStorage {
 		}
 		public static bool VerifyPkcs1(RSAParameters key, byte[] hash, string hashName, byte[] signature) {
 			byte[] em = TlsMath.Bytes(PublicOp(key, signature), Len(key));
-			return StringUtil2.mg(em, Pad1(Asn1Node.Concat(DigestInfo(hashName), hash), Len(key)));
+			return StringUtil2.BytesEqual(em, Pad1(Asn1Node.Concat(DigestInfo(hashName), hash), Len(key)));
 		}
 		public static byte[] SignPkcs1(RSAParameters key, byte[] hash, string hashName) {
 			return PrivateOp(key, TlsMath.Num(Pad1(Asn1Node.Concat(DigestInfo(hashName), hash), Len(key))));
 		}
 		private static byte[] Mgf1(string hash, byte[] seed, int len) {
 			var ms = new System.IO.MemoryStream();
-			for (int c = 0; ms.Length < len; c++) ms.Write(HashFactory.I(hash).ComputeHash(Asn1Node.Concat(seed, StringUtil2.C(c, 4))), 0, HashFactory.I(hash).HashSize / 8);
+			for (int c = 0; ms.Length < len; c++) ms.Write(HashFactory.I(hash).ComputeHash(Asn1Node.Concat(seed, StringUtil2.ToBigEndian(c, 4))), 0, HashFactory.I(hash).HashSize / 8);
 			byte[] r = new byte[len]; Array.Copy(ms.ToArray(), r, len); return r;
 		}
 		/// <summary>Verifies an RSASSA-PSS signature (MGF1 with the same hash, salt as long as the hash).</summary>
@@ -270,7 +270,7 @@ namespace CloudStorage {
 			if (db[ps] != 1) return false;
 			byte[] salt = new byte[hLen]; Array.Copy(db, db.Length - hLen, salt, 0, hLen);
 			byte[] check = HashFactory.I(hashName).ComputeHash(Asn1Node.Concat(new byte[8], hash, salt));
-			return StringUtil2.mg(check, h);
+			return StringUtil2.BytesEqual(check, h);
 		}
 		public static byte[] SignPss(RSAParameters key, byte[] hash, string hashName) {
 			int modBits = (int)Math.Ceiling(BigInteger.Log(TlsMath.Num(key.Modulus), 2)), emLen = (modBits - 1 + 7) / 8, hLen = hash.Length;

@@ -17,9 +17,9 @@ namespace CloudStorage {
 	internal sealed class TlsSession {
 		private const string Hash = "SHA256";
 		private const int KeyLength = 16;
-		private static readonly byte[] InitialSalt = StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a");
-		private static readonly byte[] RetryKey = StringUtil2.Vx("be0c690b9f66575a1d766b54e368c84e");
-		private static readonly byte[] RetryNonce = StringUtil2.Vx("461599d35d632bf2239825bb");
+		private static readonly byte[] InitialSalt = StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a");
+		private static readonly byte[] RetryKey = StringUtil2.FromHex("be0c690b9f66575a1d766b54e368c84e");
+		private static readonly byte[] RetryNonce = StringUtil2.FromHex("461599d35d632bf2239825bb");
 
 		private readonly IQuicConnection connection;
 		/// <summary>The ALPN protocol offered ("h3" for HTTP/3).</summary>
@@ -134,7 +134,7 @@ namespace CloudStorage {
 				PutExtension(extensions, 0, Asn1Node.Concat(U16(name.Length + 3), new byte[] { 0 }, U16(name.Length), name));
 			}
 			PutExtension(extensions, 10, Asn1Node.Concat(U16(2), U16(0x001d)));
-			byte[] schemes = StringUtil2.Vx("0804040308050503080605030401050106010201");
+			byte[] schemes = StringUtil2.FromHex("0804040308050503080605030401050106010201");
 			PutExtension(extensions, 13, Asn1Node.Concat(U16(schemes.Length), schemes));
 			if (!string.IsNullOrEmpty(Alpn)) {
 				byte[] protocol = Encoding.ASCII.GetBytes(Alpn);

@@ -451,7 +451,7 @@ namespace CloudStorage {
         }
       }
       if (hexOutput) {
-        output.Set(StringUtil2.GetString(StringUtil2.g(hash, false)));
+        output.Set(StringUtil2.GetString(StringUtil2.Base64Lines(hash, false)));
       }
       else {
         output.Clear();
@@ -1262,7 +1262,7 @@ namespace CloudStorage {
 
     private void WriteRawRequest(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append((c != null ? StringUtil2.Vb(c) : "") + StringUtil2.Vb(fqq.ToArray()));
+      output.Append((c != null ? StringUtil2.GetUtf8String(c) : "") + StringUtil2.GetUtf8String(fqq.ToArray()));
     }
 
     private void WriteRawResponse(TextBuffer2 output) {
@@ -1390,7 +1390,7 @@ namespace CloudStorage {
     }
 
     protected internal void WriteBoundary(TextBuffer2 output) {
-      output.Set(StringUtil2.r());
+      output.Set(StringUtil2.NewBoundary());
     }
 
     protected internal void WriteJoinedValues(StringList2 values, string delimiter, TextBuffer2 output) {

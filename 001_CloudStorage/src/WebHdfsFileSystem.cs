@@ -808,7 +808,7 @@ namespace CloudStorage
 			try
 			{
 				BuildRequestUrl(url, requestUrl);
-				await J(StringUtil2.VS(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				await J(StringUtil2.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 
 				base.LW(requestUrl.GetText());
 				x(data, 0, length);

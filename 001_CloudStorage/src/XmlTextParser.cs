@@ -503,10 +503,10 @@ namespace CloudStorage {
           current = (byte)(stream.ReadByte() & 0xFF);
           header.AppendByte(current);
         } while (current != 0x3E && stream.uB() > 0);
-        string declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
+        string declaration = StringUtil2.CharsetText(header.ToArray(), detectedEncoding);
         while (!declaration.EndsWith(">", StringComparison.Ordinal) && stream.uB() > 0) {
           header.AppendByte((byte)(stream.ReadByte() & 0xFF));
-          declaration = StringUtil2.mA(header.ToArray(), detectedEncoding);
+          declaration = StringUtil2.CharsetText(header.ToArray(), detectedEncoding);
         }
         await AppendTextAsync(declaration);
       }
@@ -1038,7 +1038,7 @@ namespace CloudStorage {
       else if (length > 0 && source[start] == '#') {
         try {
           if (source[start + 1] == 'x')
-            output.Append((char)StringUtil2.Vn(source.ToString(start + 2, stop - (start + 2))));
+            output.Append((char)StringUtil2.ParseHexInt(source.ToString(start + 2, stop - (start + 2))));
           else
             output.Append((char)int.Parse(source.ToString(start + 1, stop - (start + 1))));
         }

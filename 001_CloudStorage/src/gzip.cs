@@ -387,7 +387,7 @@ namespace CloudStorage
                         byte[] chunk = (byte[])chunks.ItemAt(0);
                         chunks.RemoveAt(0);
                         queued = queued - chunk.Length;
-                        byte[] sizeLine = StringUtil2.Vu(StringUtil2.Va(chunk.Length) + "\r\n");
+                        byte[] sizeLine = StringUtil2.RawBytes(StringUtil2.HexOf(chunk.Length) + "\r\n");
                         connection.d(sizeLine, 0, sizeLine.Length, 1);
                         connection.d(chunk, 0, chunk.Length, 2);
                         connection.d(CharsetHolder.awe, 0, 2, 1);
@@ -900,7 +900,7 @@ namespace CloudStorage
             if (huffman)
                 return HuffmanCoder.q(reader.ReadBytes(length));
             else
-                return StringUtil2.Vm(reader.ReadBytes(length));
+                return StringUtil2.RawString(reader.ReadBytes(length));
         }
 
         public static ObjectList2 DecodeHeaders(byte[] block, int offset, int end, ConnectionContext context)

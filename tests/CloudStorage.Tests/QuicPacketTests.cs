@@ -6,7 +6,7 @@ namespace CloudStorage.Tests {
   // QUIC packet protection (RFC 9001, appendix A): the Initial keys come from the client's first destination
   // connection id 0x8394c8f03e515708.
   public class QuicPacketTests {
-    static readonly byte[] Dcid = StringUtil2.Vx("8394c8f03e515708");
+    static readonly byte[] Dcid = StringUtil2.FromHex("8394c8f03e515708");
 
     static TlsSession NewSession() {
       QuicConnection connection = new QuicConnection(null, null, null);
@@ -19,7 +19,7 @@ namespace CloudStorage.Tests {
     // read through the packet parser with the Initial keys derived from the client's destination id.
     [Fact]
     public void ServerInitialOfRfc9001Decrypts() {
-      byte[] datagram = StringUtil2.Vx(
+      byte[] datagram = StringUtil2.FromHex(
         "cf000000010008f067a5502a4262b5004075c0d95a482cd0991cd25b0aac406a" +
         "5816b6394100f37a1c69797554780bb38cc5a99f5ede4cf73c3ec2493a1839b3" +
         "dbcba3f6ea46c5b7684df3548e7ddeb9c3bf9c73cc3f3bded74b562bfb19fb84" +
@@ -65,7 +65,7 @@ namespace CloudStorage.Tests {
       byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
-      byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.Vx("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
+      byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
         System.Text.Encoding.ASCII.GetBytes("client in"), new byte[0], 32, 0);
       Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.o(clientSecret));
       PacketKeys keys = new PacketKeys("SHA256", clientSecret, 16);
@@ -83,7 +83,7 @@ namespace CloudStorage.Tests {
     // followed by a PING: the counts belong to the ACK, and the PING is the next frame.
     [Fact]
     public void AckWithEcnCountsIsReadWhole() {
-      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.Vx("030500000201020301"));
+      ObjectList2 frames = Frame2.ParseFrames(StringUtil2.FromHex("030500000201020301"));
       Assert.Equal(2, frames.Count);
       Assert.Equal(5L, ((AckFrame2)frames[0]).GetLargestAcked());
       Assert.IsType<PingFrame3>(frames[1]);
