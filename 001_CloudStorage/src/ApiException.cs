@@ -40,19 +40,19 @@ namespace CloudStorage {
 		public ServiceException(Exception cause, int code, string message) : base(message, cause) { this.code = code; }
 		public ServiceException(string message) : base(message) { code = -1; }
 		/// <summary>Wraps an exception with its own code and message.</summary>
-		public ServiceException(Exception cause) : base(C(cause), cause) { code = p(cause); }
+		public ServiceException(Exception cause) : base(ErrorMessage(cause), cause) { code = ErrorCode(cause); }
 
 		public int getCode() { return code; }
 		public int g() { return code; }
 
 		/// <summary>The code of an error: a ServiceException's own, a socket's error number, else -1.</summary>
-		public static int p(Exception ex) {
+		public static int ErrorCode(Exception ex) {
 			for (Exception e = ex; e != null; e = e.InnerException) {
 				if (e is ServiceException se) return se.code;
 				if (e is SocketException so) return so.ErrorCode;
 			}
 			return -1;
 		}
-		public static string C(Exception ex) { return ex == null ? "" : ex.Message; }
+		public static string ErrorMessage(Exception ex) { return ex == null ? "" : ex.Message; }
 	}
 }

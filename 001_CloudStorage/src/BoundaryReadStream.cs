@@ -97,7 +97,7 @@ namespace CloudStorage
 			{
 				// When the delimiter fails the follow check, the search resumes past the rejected
 				// match.
-				pos = ByteArrayComparer.J(data, delimiter, pos, fillPos);
+				pos = ByteArrayComparer.IndexOf(data, delimiter, pos, fillPos);
 				// The follow check applies only when the byte after the match lies inside the
 				// filled data; a match touching the end of the filled data is accepted unchecked.
 				if (checkFollow && (pos != -1) && (fillPos > (pos + delimiter.Length)))
@@ -474,7 +474,7 @@ namespace CloudStorage
 				throw new ApiException(ioe);
 			}
 
-			return decoder.Y(ms.ToArray());
+			return decoder.Decode(ms.ToArray());
 		}
 
 		/// <summary>

@@ -47,8 +47,8 @@ namespace CloudStorage {
 		public static string DecodeText(byte[] data) { return StringUtil2.GetString(data); }
 		public static string ToRawString(byte[] data) { return StringUtil2.GetRawString(data); }
 		public static string RawText(byte[] data, int offset, int count) { return TextFormat.Raw(data, offset, count); }
-		public static string DecodeBytes(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
-		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
+		public static string DecodeBytes(byte[] data, string charset) { return ByteEncoder.GetString(data, charset); }
+		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.ToBytes(text, charset); }
 
 		public static string Base64Encode(byte[] data) { return StringUtil2.ToBase64(data); }
 		public static byte[] Base64Decode(string text) { return Convert.FromBase64String((text ?? "").Trim()); }

@@ -90,9 +90,9 @@ namespace CloudStorage {
 		public override void WriteByte(byte value) { AppendByte(value); }
 		public override long Length { get { return count; } }
 
-		public ByteBuffer3 p(byte[] bytes, int offset, int length) { Append(bytes, offset, length); return this; }
-		public ByteBuffer3 J(byte[] bytes) { Append(bytes); return this; }
-		public ByteBuffer3 l(byte[] bytes) { Append(bytes); return this; }
+		public ByteBuffer3 Put(byte[] bytes, int offset, int length) { Append(bytes, offset, length); return this; }
+		public ByteBuffer3 Put(byte[] bytes) { Append(bytes); return this; }
+		public ByteBuffer3 PutAll(byte[] bytes) { Append(bytes); return this; }
 		public void Reset() { count = 0; }
 		/// <summary>Makes room for at least capacity bytes.</summary>
 		public void EnsureCapacity(int capacity) { Ensure(capacity); }

@@ -9,9 +9,9 @@ namespace CloudStorage {
 			try { return Encoding.GetEncoding(charset); } catch (ArgumentException) { return new UTF8Encoding(false); }
 		}
 		/// <summary>Bytes to text in charset (null gives "").</summary>
-		public static string e(byte[] data, string charset) { return data == null ? "" : Get(charset).GetString(data); }
+		public static string GetString(byte[] data, string charset) { return data == null ? "" : Get(charset).GetString(data); }
 		/// <summary>Text to bytes in charset (null gives an empty array).</summary>
-		public static byte[] v(string text, string charset) { return text == null ? new byte[0] : Get(charset).GetBytes(text); }
-		public static byte[] GetBytes(string text, string charset) { return v(text, charset); }
+		public static byte[] ToBytes(string text, string charset) { return text == null ? new byte[0] : Get(charset).GetBytes(text); }
+		public static byte[] GetBytes(string text, string charset) { return ToBytes(text, charset); }
 	}
 }

@@ -428,7 +428,7 @@ namespace CloudStorage {
 				}
 				catch (Exception ex)
 				{
-					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.ErrorMessage(ex));
 				}
 			}
 		}
@@ -452,7 +452,7 @@ namespace CloudStorage {
 				}
 				catch (Exception ex)
 				{
-					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.C(ex));
+					throw new ServiceException(274, "Unable to retrieve certificate chain: " + ServiceException.ErrorMessage(ex));
 				}
 			}
 		}

@@ -336,33 +336,33 @@ internal sealed class CertificateManager: CharsetHolder {
 		} else if (coll.Matches("SavedCert") && coll.IsQuery()) {
 			return StringUtil2.GetString(StringUtil2.HasBinary(exportedContent) ? StringUtil2.Encode(8, exportedContent) : exportedContent);
 		} else if (coll.Matches("JWKAlgorithm")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_alg");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_alg");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.Attributes(), "JWK_2_alg", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_alg", coll.GetValue());
 		} else if (coll.Matches("JWKKeyId")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_kid");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_kid");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.Attributes(), "JWK_2_kid", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_kid", coll.GetValue());
 		} else if (coll.Matches("JWKKeyOps")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_1_key_ops");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_1_key_ops");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.Attributes(), "JWK_1_key_ops", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_1_key_ops", coll.GetValue());
 		} else if (coll.Matches("JWKUse")) {
-			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.D(certificate.Attributes(), "JWK_2_use");
+			if (coll.IsQuery()) return certificate == null ? "" : (string)CollectionUtil.Lookup(certificate.Attributes(), "JWK_2_use");
 
 			if (certificate == null)
 				throw new ApiException(202, "Cert must be set before attempting to set this configuration setting.");
 
-			CollectionUtil.j(certificate.Attributes(), "JWK_2_use", coll.GetValue());
+			CollectionUtil.Store(certificate.Attributes(), "JWK_2_use", coll.GetValue());
 		} else if (coll.Matches("JWKExportX5C")) {
 			if (coll.IsQuery()) return Convert.ToString(jwkExportX5c);
 			this.jwkExportX5c = coll.GetBool();
@@ -473,8 +473,8 @@ internal sealed class CertificateManager: CharsetHolder {
 			// Input has the form "<store content>;<PIN>". A string without a semicolon fails when
 			// parts[1] is indexed.
 			var certs = new CertificateHandle(20, StringUtil2.FromHex(parts[0]), parts[1], "*");
-			string resultPath = (string)CollectionUtil.D(certs.Attributes(), "PKCS11_DLL_PATH");
-			int resultId = (int)CollectionUtil.D(certs.Attributes(), "PKCS11_SLOT_ID");
+			string resultPath = (string)CollectionUtil.Lookup(certs.Attributes(), "PKCS11_DLL_PATH");
+			int resultId = (int)CollectionUtil.Lookup(certs.Attributes(), "PKCS11_SLOT_ID");
 			return resultPath + ";" + resultId;
 		} else {
 			string resval = await base.ProcessCommandAsync(coll);
@@ -784,29 +784,29 @@ internal sealed class CertificateManager: CharsetHolder {
 						}
 						json_x5c += "]";
 
-						CollectionUtil.j(certificate.Attributes(), "JWK_6_x5c", json_x5c);
+						CollectionUtil.Store(certificate.Attributes(), "JWK_6_x5c", json_x5c);
 					}
 				}
 
 				String result = "";
-				IEnumerator _items = CollectionUtil.p(certificate.Attributes());
+				IEnumerator _items = CollectionUtil.KeysOrItems(certificate.Attributes());
 				while (_items.MoveNext()) {
 					// Attribute keys carry a 6-character prefix such as "JWK_2_", which is
 					// stripped for the log.
 					String txt = ((string)_items.Current).Substring(6);
-					result += "\n\t" + txt + ": " + CollectionUtil.D(certificate.Attributes(), _items.Current)?.ToString();
+					result += "\n\t" + txt + ": " + CollectionUtil.Lookup(certificate.Attributes(), _items.Current)?.ToString();
 				}
 				if (result.Length > 0)
 					LogInfo(result);
 
-				CollectionUtil.j(ht, "CertAttrs", certificate.Attributes());
+				CollectionUtil.Store(ht, "CertAttrs", certificate.Attributes());
 			}
 			if (certComment.Length > 0) {
 				LogInfo("\n\tComment: " + certComment);
-				CollectionUtil.j(ht, "Comment", certComment);
+				CollectionUtil.Store(ht, "Comment", certComment);
 			}
 			if (StringUtil2.EqualsIgnoreCase("PFX", _exportFormat) || StringUtil2.EqualsIgnoreCase("PKCS12", _exportFormat))
-				CollectionUtil.j(ht, "FakeCertSubject", certificate.SubjectName());
+				CollectionUtil.Store(ht, "FakeCertSubject", certificate.SubjectName());
 
 			exportedContent = ChainValidator.Export(exportCertificate, _exportFormat, exportKey, sb, ht);
 		}

@@ -114,7 +114,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Sends text (in the session's charset) or bytes.</summary>
-		public Task SendTextAsync(string text) { return SendDataAsync(awn.o(text), 0, awn.o(text).Length, 1); }
+		public Task SendTextAsync(string text) { return SendDataAsync(awn.Encode(text), 0, awn.Encode(text).Length, 1); }
 		public Task SendBytesAsync(byte[] data) { return SendDataAsync(data, 0, data.Length, 2); }
 		/// <summary>Sends part of data; option 1 is protocol text, 2 body data.</summary>
 		public Task J(byte[] data, int offset, int count, int option) { return SendDataAsync(data, offset, count, option); }
@@ -427,7 +427,7 @@ namespace CloudStorage {
 		private sealed class ByteQueue {
 			private readonly ByteBuffer3 data = new ByteBuffer3();
 
-			public void Add(byte[] bytes) { data.J(bytes); }
+			public void Add(byte[] bytes) { data.Put(bytes); }
 			public void Append(byte[] bytes, int offset, int count) { data.Append(bytes, offset, count); }
 			public int GetLength() { return data.GetCount(); }
 			public byte ByteAt(int index) { return data.GetByteAt(index); }

@@ -10,7 +10,7 @@ namespace CloudStorage
             // When a current-session marker is set and differs from the one CollectionUtil.i()
             // returns, this callback belongs to a superseded session; the error goes to bhe and no
             // state or handler is touched.
-            if (this.asz != null && CollectionUtil.i() != this.asz)
+            if (this.asz != null && CollectionUtil.CurrentContext() != this.asz)
             {
                 this.bhe.U(error);
                 this.Xo();
@@ -49,7 +49,7 @@ namespace CloudStorage
 
         private async Task OnDisconnectedAsync(ApiException error)
         {
-            if (this.asz != null && CollectionUtil.i() != this.asz)
+            if (this.asz != null && CollectionUtil.CurrentContext() != this.asz)
             {
                 this.bhe.b(error);
                 this.Xo();

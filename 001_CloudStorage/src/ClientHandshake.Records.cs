@@ -191,7 +191,7 @@ namespace CloudStorage {
 					if ((hashCode >= 0) && (signatureCode >= 0)) {
 						// Each accepted entry adds two bytes, hash then signature, so "sha256-rsa"
 						// adds {4, 1} and "all-all" adds {255, 255}.
-						result.J(new byte[] {(byte)(hashCode), (byte)(signatureCode)});
+						result.Put(new byte[] {(byte)(hashCode), (byte)(signatureCode)});
 					}
 				}
 			}

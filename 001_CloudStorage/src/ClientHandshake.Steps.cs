@@ -195,12 +195,12 @@ namespace CloudStorage
                 summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.SchemeName(bum.Q));
                 summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.SchemeName(bum.iiu));
             }
-            CollectionUtil.j(bvy, "SSLNegotiatedVersion", protocolName);
-            CollectionUtil.j(bvy, "SSLNegotiatedCipher", cipher.v());
-            CollectionUtil.j(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
-            CollectionUtil.j(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
-            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
-            CollectionUtil.j(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedVersion", protocolName);
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipher", cipher.v());
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
             ReportSslStatus(summary);
             // State 10 means the handshake is finished. The transcript buffer is released because
             // it is no longer needed.

@@ -75,7 +75,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         // "a&b" yields "ab".
         if (entity.GetLength() > 0)
             result.Append(entity.GetText());
-        this.c.Write(this.awn.o(result.GetText()));
+        this.c.Write(this.awn.Encode(result.GetText()));
     }
 
     private async Task EncodeEntities()
@@ -89,7 +89,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.ToArray());
+        string text = this.awn.Decode(received.ToArray());
         if (!(text is null))
         {
             TextBuilder result = new TextBuilder(text.Length);
@@ -169,12 +169,12 @@ internal sealed partial class CodecOptions : IConnectionSettings
             received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.ToArray());
+        string text = this.awn.Decode(received.ToArray());
         string converted;
         if (text != null)
         {
             converted = CodecOptions.pS(text);
-            this.c.Write(this.awn.o(converted));
+            this.c.Write(this.awn.Encode(converted));
         }
 
         converted = null;
@@ -191,12 +191,12 @@ internal sealed partial class CodecOptions : IConnectionSettings
             received.Append(chunk, 0, count);
         }
 
-        string text = this.awn.Y(received.ToArray());
+        string text = this.awn.Decode(received.ToArray());
         string converted;
         if (text != null)
         {
             converted = CodecOptions.pi(text);
-            this.c.Write(this.awn.o(converted));
+            this.c.Write(this.awn.Encode(converted));
         }
 
         converted = null;
@@ -324,7 +324,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 received.Append(chunk, 0, count);
             }
 
-            text = this.awn.Y(received.ToArray());
+            text = this.awn.Decode(received.ToArray());
             toOutput = true;
             chunk = null;
         }
@@ -347,7 +347,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
             pair[1] = (byte)text[index];
             if (pair[0] != 0)
             {
-                pending.J(pair);
+                pending.Put(pair);
                 continue;
             }
 
@@ -367,10 +367,10 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     ByteBuffer3 target = result;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    target.J(run);
+                    target.Put(run);
                     target = null;
                     run = null;
-                    result.J(markers);
+                    result.Put(markers);
                 }
             } else if (this.gxf)
             {
@@ -388,14 +388,14 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     {
                         ByteBuffer3 target = result;
                         byte[] run = await this.EncodeShiftedRun(pending, markers);
-                        target.J(run);
+                        target.Put(run);
                         target = null;
                         run = null;
                         result.AppendByte(pair[1]);
                     }
                 } else
                 {
-                    pending.J(pair);
+                    pending.Put(pair);
                 }
             } else if ((pair[1] >= 39 && pair[1] <= 41) || (pair[1] >= 44 && pair[1] <= 58) ||
                        pair[1] == '?' || (pair[1] >= 'A' && pair[1] <= 'Z') || (pair[1] >= 'a' && pair[1] <= 'z'))
@@ -412,7 +412,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     ByteBuffer3 target = result;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    target.J(run);
+                    target.Put(run);
                     target = null;
                     run = null;
                     result.AppendByte(pair[1]);
@@ -431,14 +431,14 @@ internal sealed partial class CodecOptions : IConnectionSettings
                 {
                     ByteBuffer3 target = result;
                     byte[] run = await this.EncodeShiftedRun(pending, markers);
-                    target.J(run);
+                    target.Put(run);
                     target = null;
                     run = null;
                     result.AppendByte(pair[1]);
                 }
             } else
             {
-                pending.J(pair);
+                pending.Put(pair);
             }
         }
 
@@ -455,7 +455,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         {
             ByteBuffer3 target = result;
             byte[] run = await this.EncodeShiftedRun(pending, markers);
-            target.J(run);
+            target.Put(run);
             target = null;
             run = null;
         }

@@ -161,26 +161,26 @@ namespace CloudStorage
                     while (done < totalLength)
                     {
                         partCrc = new Crc32();
-                        c.Write(awn.o(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
+                        c.Write(awn.Encode(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
                         partLength = done + gxb > totalLength ? totalLength - done : gxb;
 
-                        c.Write(awn.o(S(done, partLength) + "\r\n"));
+                        c.Write(awn.Encode(S(done, partLength) + "\r\n"));
 
                         await AO(partLength, partCrc, fileCrc);
 
                         partTrailer = q(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
 
-                        c.Write(awn.o(partTrailer));
+                        c.Write(awn.Encode(partTrailer));
                         done += partLength;
                         partNumber = partNumber + 1;
                     }
                 }
                 else
                 {
-                    c.Write(awn.o(C(0, gxc, totalLength, gwn) + "\r\n"));
+                    c.Write(awn.Encode(C(0, gxc, totalLength, gwn) + "\r\n"));
                     await AO(totalLength, null, fileCrc);
                     trailer = U(totalLength, fileCrc);
-                    c.Write(awn.o(trailer));
+                    c.Write(awn.Encode(trailer));
                 }
             }
             catch (Exception e)

@@ -123,14 +123,14 @@ namespace CloudStorage {
 		internal async Task AA(IAuthMethod source, ByteBuffer3 target, bool urlSafe) {
 			ByteArrayTarget sink = new ByteArrayTarget();
 			await DecodeBase64CoreAsync(source, sink, urlSafe);
-			target.J(sink.r());
+			target.Put(sink.r());
 		}
 
 		/// <summary>Base64-encodes source into a byte buffer.</summary>
 		internal async Task l(IAuthMethod source, ByteBuffer3 target, bool lineBreaks, bool padding, bool urlSafe) {
 			ByteArrayTarget sink = new ByteArrayTarget();
 			await WriteBase64Async(source, sink, lineBreaks, padding, urlSafe);
-			target.J(sink.r());
+			target.Put(sink.r());
 		}
 
 		/// <summary>Copies input to output, reporting progress to the codec when one is given.</summary>

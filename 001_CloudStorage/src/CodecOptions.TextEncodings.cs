@@ -543,14 +543,14 @@ namespace CloudStorage {
                     pair[0] = (byte)(text[i] >> 8);
                     pair[1] = (byte)text[i];
                     if (pair[0] != 0) {
-                        pending.J(pair);
+                        pending.Put(pair);
                     } else if (pair[1] == shift[0]) {
                         if (fromStream) {
                             OutputStream.Write(this.Utf7FlushBits(pending, shift));
                             OutputStream.Write(shift);
                         } else {
-                            output.J(this.Utf7FlushBits(pending, shift));
-                            output.J(shift);
+                            output.Put(this.Utf7FlushBits(pending, shift));
+                            output.Put(shift);
                         }
                     } else if ((isModifiedUtf7 &&
                         pair[1] >= 32 && !(pair[1] > 126)) ||
@@ -565,17 +565,17 @@ namespace CloudStorage {
                             OutputStream.Write(this.Utf7FlushBits(pending, shift));
                             OutputStream.WriteLowByte(pair[1]);
                         } else {
-                            output.J(this.Utf7FlushBits(pending, shift));
+                            output.Put(this.Utf7FlushBits(pending, shift));
                             output.AppendLowByte((ushort)(pair[1] & 0xff));
                         }
                     } else {
-                        pending.J(pair);
+                        pending.Put(pair);
                     }
                 }
                 if (fromStream) {
                     OutputStream.Write(this.Utf7FlushBits(pending, shift));
                 } else {
-                    output.J(this.Utf7FlushBits(pending, shift));
+                    output.Put(this.Utf7FlushBits(pending, shift));
                 }
                 return output.ToRawString();
             }

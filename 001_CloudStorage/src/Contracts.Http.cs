@@ -31,7 +31,7 @@ namespace CloudStorage {
 		public void U(string value) { k = value ?? ""; }
 		/// <summary>Sends text on the connection, in the component's charset; mode 1 protocol text, 2 body data.</summary>
 		public Task p(string text, int mode) {
-			byte[] data = awn.o(text ?? "");
+			byte[] data = awn.Encode(text ?? "");
 			return J(data, 0, data.Length, mode);
 		}
 

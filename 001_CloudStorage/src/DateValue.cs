@@ -144,7 +144,7 @@ namespace CloudStorage {
 			try
 			{
 				string text = date.ToString(format, formatInfo);
-				string result = PatternMatcher.U(text, "([+-]\\d\\d):(\\d\\d)", "$1$2");
+				string result = PatternMatcher.Replace(text, "([+-]\\d\\d):(\\d\\d)", "$1$2");
 				return result;
 			}
 			catch (System.Exception)

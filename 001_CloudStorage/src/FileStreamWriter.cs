@@ -12,12 +12,12 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Writes count bytes of data from offset.</summary>
-		public Task C(byte[] data, int offset, int count) {
+		public Task WriteAsync(byte[] data, int offset, int count) {
 			return stream.WriteAsync(data, offset, count);
 		}
 
 		/// <summary>Closes the file.</summary>
-		public void v() {
+		public void Close() {
 			stream.Dispose();
 		}
 	}

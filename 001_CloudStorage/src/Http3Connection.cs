@@ -182,7 +182,7 @@ namespace CloudStorage
         public long OpenRequestStream()
         {
             long key = gbs.U();
-            CollectionUtil.j(requestStreams, key, key);
+            CollectionUtil.Store(requestStreams, key, key);
             return key;
         }
 
@@ -387,7 +387,7 @@ namespace CloudStorage
         {
             try
             {
-                var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
+                var buffer = (PacketBuffer2) CollectionUtil.Lookup(streamBuffers, streamId);
                 if (buffer == null)
                 {
                     var stream = FindStream(streamId);
@@ -412,7 +412,7 @@ namespace CloudStorage
                             // removed below.
                             var pushHeader = new PacketBuffer2(StringUtil2.Copy(data, 1, data.Length - 1));
                             var pushId = pushHeader.ReadVarInt();
-                            CollectionUtil.j(pushStreams, streamId, pushId);
+                            CollectionUtil.Store(pushStreams, streamId, pushId);
                             WriteLog(3, "Peer Push Stream opened(id=" + streamId + ", push id=" + pushId + ")", "Info");
                             offset += pushHeader.GetPosition();
                             length -= pushHeader.GetPosition();
@@ -438,7 +438,7 @@ namespace CloudStorage
                         length--;
                     }
                     buffer = new PacketBuffer2();
-                    CollectionUtil.j(streamBuffers, streamId, buffer);
+                    CollectionUtil.Store(streamBuffers, streamId, buffer);
                 }
                 // Moves the write position to the end of any leftover bytes, so new data is
                 // appended behind an unfinished frame from an earlier call.
@@ -614,7 +614,7 @@ namespace CloudStorage
             {
                 return true;
             }
-            var buffer = (PacketBuffer2) CollectionUtil.D(streamBuffers, streamId);
+            var buffer = (PacketBuffer2) CollectionUtil.Lookup(streamBuffers, streamId);
             if (buffer != null && buffer.GetLength() > 0)
             {
                 return false;

@@ -28,7 +28,7 @@ namespace CloudStorage {
 			// RequestStream is optional; when it is null the count is still added and
 			// WriteChunkAsync still runs.
 			if (RequestStream != null) {
-              	RequestStream.p(buffer, 0, count);
+              	RequestStream.Put(buffer, 0, count);
             }
 			byteCounter = byteCounter + count;
             await WriteChunkAsync(count, buffer);

@@ -251,7 +251,7 @@ string joinedHeaders = "";
 for (int pairIndex = 0; pairIndex < headers.Count; pairIndex  +=  2) {
 joinedHeaders = String.Concat(new string[]{joinedHeaders, (string)headers[pairIndex], ": ", (string)headers[pairIndex + 1], "\r\n"});
 }
-c = awn.o(joinedHeaders);
+c = awn.Encode(joinedHeaders);
 return headers;
 }
 
@@ -259,6 +259,6 @@ public async Task<byte[]>  Ln(String httpMethod)
 {
 TextDecoder encoder = awn;
 string text = await LE(httpMethod);
-return encoder.o(text);
+return encoder.Encode(text);
 }
 }}

@@ -278,7 +278,7 @@ namespace CloudStorage {
 		private void ResetResponseState() { FlushBuffer(); }
 		private void SetResponseText(string text) {
 			outputBuffer.Reset();
-			if (!string.IsNullOrEmpty(text)) outputBuffer.J(awn.o(text));
+			if (!string.IsNullOrEmpty(text)) outputBuffer.Put(awn.Encode(text));
 		}
 
 		/// <summary>The security protocol bits of the SSLEnabledProtocols setting (0: the platform's own choice).</summary>

@@ -13,7 +13,7 @@ namespace CloudStorage
         string HeaderName = (string)((ObjectList2)Input)[0];
         string HeaderValue = (string)((ObjectList2)Input)[1];
         byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
-        fqs.l(HeaderBytes).J(CharsetHolder.awe);
+        fqs.PutAll(HeaderBytes).Put(CharsetHolder.awe);
         if (frn >= 3) { pJ(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
         HeaderName = null;
@@ -103,7 +103,7 @@ namespace CloudStorage
             }
             if (WriteLength > 0)
             {
-              fqt.p(BodyBuffer, 0, WriteLength);
+              fqt.Put(BodyBuffer, 0, WriteLength);
             }
             if (mO) { fro = BytesRead; }
             if (!fpr && BytesRead > 0)
@@ -166,7 +166,7 @@ namespace CloudStorage
           {
             if (BytesRead > 0)
             {
-              fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
+              fqs.Put(Buffer, 0, BytesRead).Put(CharsetHolder.awe);
               string Line = StringUtil2.RawText(Buffer, 0, BytesRead);
               string HeaderName = HeaderParser.q(Line);
               string HeaderValue = HeaderParser.I(Line);
@@ -315,7 +315,7 @@ namespace CloudStorage
             {
               if (BytesRead > 0)
               {
-                fqs.p(Buffer, 0, BytesRead).J(CharsetHolder.awe);
+                fqs.Put(Buffer, 0, BytesRead).Put(CharsetHolder.awe);
                 string HeaderLine = StringUtil2.RawText(Buffer, 0, BytesRead);
                 string HeaderKey = HeaderParser.q(HeaderLine);
                 string HeaderText = HeaderParser.I(HeaderLine);
@@ -401,7 +401,7 @@ namespace CloudStorage
                   }
                   if (ChunkBytes > 0)
                   {
-                    fqt.p(Buffer, 0, ChunkBytes);
+                    fqt.Put(Buffer, 0, ChunkBytes);
                   }
                   if (mO) { fro = BytesRead; }
                   if (!fpr && BytesRead > 0)

@@ -416,7 +416,7 @@ namespace CloudStorage
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.
-						frg = TokenEncoder.b(fpg);
+						frg = TokenEncoder.IsKerberos(fpg);
 						fpg = "Negotiate " + fpg;
 					}
 					break;

@@ -61,7 +61,7 @@ namespace CloudStorage
 					headerText = headerText + (string)headers[i] + ": " + (string)headers[i + 1] + "\r\n";
 				}
 
-				c = awn.o(headerText);
+				c = awn.Encode(headerText);
 				pJ("Sending Headers", "Info");
 				if (frn >= 3)
 				{

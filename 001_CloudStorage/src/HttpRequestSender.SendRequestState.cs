@@ -83,7 +83,7 @@ internal partial class HttpRequestSender : FormUploader
             CachedText = null;
             // The header text is encoded before any logging change, so the bytes sent are always
             // the unaltered headers.
-            Owner.c = Owner.awn.o(ResponseText);
+            Owner.c = Owner.awn.Encode(ResponseText);
             Owner.pJ("Sending Headers", "Info");
             if (Owner.frn >= 3)
             {

@@ -173,7 +173,7 @@ namespace CloudStorage
 					// true, which is its default.
 					closeInput = closeInputStreamAfterProcess;
 				}
-				reader = CollectionUtil.r(inputStream, awn.q());
+				reader = CollectionUtil.OpenReader(inputStream, awn.GetCharset());
 				// The input is read in chunks of 131072 chars (128 Ki). Chunk edges fall anywhere
 				// in the markup, so the parser must accept partial input across calls.
 				buffer = new char[131072];

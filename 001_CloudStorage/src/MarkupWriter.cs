@@ -105,7 +105,7 @@ namespace CloudStorage {
 		public void l(bool close) { closeStream = close; }
 
 		/// <summary>The document written so far (the last closed one), in the charset.</summary>
-		public byte[] x() { return output.Length > 0 || text.Length == 0 ? output : awn.o(text.ToString()); }
+		public byte[] x() { return output.Length > 0 || text.Length == 0 ? output : awn.Encode(text.ToString()); }
 
 		/// <summary>Starts a new document.</summary>
 		public void W() {
@@ -199,7 +199,7 @@ namespace CloudStorage {
 		/// <summary>Closes the open elements and delivers the document.</summary>
 		public async Task l() {
 			while (open.Count > 0) await Y();
-			output = awn.o(text.ToString());
+			output = awn.Encode(text.ToString());
 			text.Length = 0;
 			try {
 				if (outputFile.Length > 0) {

@@ -15,7 +15,7 @@ namespace CloudStorage {
 			} catch (ApiException CaughtError) {
 				PendingError = CaughtError;
 			}
-			ResponseText = this.awn.Y(this.tb());
+			ResponseText = this.awn.Decode(this.tb());
 			// The held error is thrown at once only when there is no reply text to parse.
 			if (PendingError != null && string.IsNullOrEmpty(ResponseText)) throw PendingError;
 			this.responseFields.Clear();

@@ -219,7 +219,7 @@ namespace CloudStorage {
 		private Task<string> BuildProductImageAsync() { return GetProductImageHtmlAsync(); }
 		private Task<string> BuildCompanyImageAsync() { return GetCompanyImageHtmlAsync(); }
 		private Task fi() {
-			CachedTokenSource = CollectionUtil.i();
+			CachedTokenSource = CollectionUtil.CurrentContext();
 			return StartWebServerAsync();
 		}
 		private Task fo() { return webServer.GetConnectionTimeout(); }

@@ -261,7 +261,7 @@ namespace CloudStorage {
             fileHandle.M();
           }
           fileStream = new FileStreamWriter(filePath, "w");
-          await fileStream.C(content, 0, content.Length);
+          await fileStream.WriteAsync(content, 0, content.Length);
         } catch (Exception writeError) {
           throw new ApiException(writeError);
         }
@@ -269,7 +269,7 @@ namespace CloudStorage {
         // IOException while closing is swallowed so it cannot hide an earlier write error.
         if (fileStream != null) {
           try {
-            fileStream.v();
+            fileStream.Close();
           } catch (System.IO.IOException) {
           }
         }
@@ -314,7 +314,7 @@ namespace CloudStorage {
       }
       // The body is read even after a failed request, because the server's error JSON supplies the
       // message thrown at the end.
-      responseText = awn.Y(tb());
+      responseText = awn.Decode(tb());
       // When fD accepts the body, the original request error is rethrown without parsing.
       if (loginError != null && string.IsNullOrEmpty(responseText)) {
         throw loginError;

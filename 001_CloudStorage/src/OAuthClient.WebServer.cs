@@ -13,7 +13,7 @@ namespace CloudStorage
 			int pos;
 			string markup = null;
 
-			if (this.CachedTokenSource != null && !((object)CollectionUtil.i() == (object)this.CachedTokenSource))
+			if (this.CachedTokenSource != null && !((object)CollectionUtil.CurrentContext() == (object)this.CachedTokenSource))
 			{
 				this.CleanupHandler.Enqueue(connectionId, request);
 				this.WaitUntilComplete();
@@ -329,7 +329,7 @@ namespace CloudStorage
 				this.values.Clear();
 				this.names.Clear();
 			}
-			CollectionUtil.i(this.lockObject);
+			CollectionUtil.Notify(this.lockObject);
 		}
 		internal bool IsEmpty()
 		{

@@ -6,15 +6,15 @@ namespace CloudStorage {
 
         private void WaitUntilComplete()
         {
-            CollectionUtil.i(this.awr);
+            CollectionUtil.Notify(this.awr);
             // Waits in steps of 20 until pollState is empty. CollectionUtil.i is called on awr
             // both before and after the wait.
             while (!(this.pollState.IsEmpty()))
             {
-                AsyncHelper.RunSync(CollectionUtil.n(this.awr, 20));
+                AsyncHelper.RunSync(CollectionUtil.WaitAsync(this.awr, 20));
             }
 
-            CollectionUtil.i(this.awr);
+            CollectionUtil.Notify(this.awr);
         }
 
         private void ResetPendingCodes()
@@ -532,7 +532,7 @@ namespace CloudStorage {
             }
 
             string json;
-            json = this.awn.Y(this.tb());
+            json = this.awn.Decode(this.tb());
             // The held error is thrown straight away only when there is no response text to
             // inspect.
             if ((pendingError != null && string.IsNullOrEmpty(json) == true))

@@ -4,6 +4,6 @@ namespace CloudStorage {
 	/// <summary>Regular-expression helpers of the sync family.</summary>
 	internal sealed partial class PatternMatcher {
 		/// <summary>Replaces each match of pattern in text by replacement ($1.. for groups).</summary>
-		public static string U(string text, string pattern, string replacement) { return Regex.Replace(text, pattern, replacement); }
+		public static string Replace(string text, string pattern, string replacement) { return Regex.Replace(text, pattern, replacement); }
 	}
 }

@@ -132,7 +132,7 @@ namespace CloudStorage
 		public async Task SendStringAsync(long streamId, string text)
 		{
 			if (StringUtil2.IsNullOrEmpty(text)) return;
-			byte[] data = awn.o(text);
+			byte[] data = awn.Encode(text);
 			await SendDataAsync(streamId, data, 0, data.Length);
 		}
 
@@ -269,10 +269,10 @@ namespace CloudStorage
 				if (info == null) return "";
 				if (request.Matches("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
 				{
-					return (string)CollectionUtil.D(info, "SSLNegotiatedCipher");
+					return (string)CollectionUtil.Lookup(info, "SSLNegotiatedCipher");
 				}
 				if (!info.ContainsKey(request.GetName())) return "";
-				return (string)CollectionUtil.D(info, request.GetName());
+				return (string)CollectionUtil.Lookup(info, request.GetName());
 			}
 			return await base.ExecuteCommandAsync(request);
 		}
@@ -1009,7 +1009,7 @@ namespace CloudStorage
 					int delay = GetIdleDelay();
 					if (delay > 0)
 					{
-						await CollectionUtil.n(awr, delay);
+						await CollectionUtil.WaitAsync(awr, delay);
 					}
 				}
 			}
@@ -1810,9 +1810,9 @@ namespace CloudStorage
 		private void ScheduleStream(QuicStream stream)
 		{
 			// The map keeps each stream in the send rotation at most once.
-			if (CollectionUtil.D(pendingStreamMap, stream.W()) == null)
+			if (CollectionUtil.Lookup(pendingStreamMap, stream.W()) == null)
 			{
-				CollectionUtil.j(pendingStreamMap, stream.W(), stream.W());
+				CollectionUtil.Store(pendingStreamMap, stream.W(), stream.W());
 				sendStreams.Add(stream);
 			}
 		}

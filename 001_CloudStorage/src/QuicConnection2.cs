@@ -313,10 +313,10 @@ namespace CloudStorage
                     if (sessionInfo == null)
                         return "";
                     if (setting.Is("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
-                        return (string)ObjectHelper.n(sessionInfo, "SSLNegotiatedCipher");
+                        return (string)ObjectHelper.Lookup(sessionInfo, "SSLNegotiatedCipher");
                     if (!sessionInfo.ContainsKey(setting.GetName()))
                         return "";
-                    return (string)ObjectHelper.n(sessionInfo, setting.GetName());
+                    return (string)ObjectHelper.Lookup(sessionInfo, setting.GetName());
                 }
 
                 return base.GetOrSetOption(setting);
@@ -371,7 +371,7 @@ namespace CloudStorage
                         }
                         catch (System.Exception parseError)
                         {
-                            RaiseError(ServiceException.p(parseError), "Failed to parse the received packet: " + ServiceException.C(parseError));
+                            RaiseError(ServiceException.ErrorCode(parseError), "Failed to parse the received packet: " + ServiceException.ErrorMessage(parseError));
                             break;
                         }
 
@@ -1063,7 +1063,7 @@ namespace CloudStorage
                     {
                         int waitTime = this.GetSenderWaitTime();
                         if (waitTime > 0)
-                            ObjectHelper.H(syncLock, waitTime);
+                            ObjectHelper.Wait(syncLock, waitTime);
                     }
                 }
             }
@@ -1867,7 +1867,7 @@ namespace CloudStorage
                         }
                         catch (System.Exception error)
                         {
-                            RaiseError(ServiceException.p(error), "Failed to parse the queued handshake packet: " + ServiceException.C(error));
+                            RaiseError(ServiceException.ErrorCode(error), "Failed to parse the queued handshake packet: " + ServiceException.ErrorMessage(error));
                         }
                     }
 
@@ -1889,7 +1889,7 @@ namespace CloudStorage
                         }
                         catch (System.Exception error)
                         {
-                            RaiseError(ServiceException.p(error), "Failed to parse the queued App packet: " + ServiceException.C(error));
+                            RaiseError(ServiceException.ErrorCode(error), "Failed to parse the queued App packet: " + ServiceException.ErrorMessage(error));
                         }
                     }
 
@@ -1900,9 +1900,9 @@ namespace CloudStorage
         private void ScheduleStream(QuicStream stream)
         {
             // pendingStreamIds guards streamsToSend against scheduling the same stream twice.
-            if (ObjectHelper.n(pendingStreamIds, stream.W()) == null)
+            if (ObjectHelper.Lookup(pendingStreamIds, stream.W()) == null)
             {
-                ObjectHelper.U(pendingStreamIds, stream.W(), stream.W());
+                ObjectHelper.Store(pendingStreamIds, stream.W(), stream.W());
                 streamsToSend.Add(stream);
             }
         }

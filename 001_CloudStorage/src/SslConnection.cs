@@ -1140,15 +1140,15 @@ namespace CloudStorage {
 
             str = str + kx + " Key exchange strength: " +
             ((int) ci.dwExchStrength).ToString();
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedVersion", protocol);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedCipher", cipher);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedKeySize", ((int) ci.dwCipherStrength).ToString());
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                 "SSLNegotiatedKeyExchange", kx);
-            ObjectHelper.U(ht,
+            ObjectHelper.Store(ht,
                         "SSLNegotiatedKeyExchangeSize",
                             ((int) ci.dwExchStrength).ToString());
             return str;
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
                     // Keeps the name before " (". If there is no parenthesis, Substring throws and
                     // the entry is skipped.
                     suite_name = suite_name.Substring(0, suite_name.IndexOf("(") - 1);
-                    ObjectHelper.U(ht,
+                    ObjectHelper.Store(ht,
                         "SSLNegotiatedCipherSuite", suite_name);
                 } catch (Exception) {
                 }

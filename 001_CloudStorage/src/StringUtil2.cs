@@ -80,13 +80,13 @@ namespace CloudStorage {
 		public static byte[] GetBytes(string text) { return Encoding.UTF8.GetBytes(text ?? ""); }
 		public static string GetString(byte[] data) { return data == null ? "" : Encoding.UTF8.GetString(data); }
 		public static string GetUtf8String(byte[] data) { return GetString(data); }
-		public static string GetString(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
+		public static string GetString(byte[] data, string charset) { return ByteEncoder.GetString(data, charset); }
 		public static string GetString(byte[] data, int offset, int count) { return data == null ? "" : Encoding.UTF8.GetString(data, offset, count); }
-		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
-		public static byte[] ToCharsetBytes(string text, string charset) { return ByteEncoder.v(text, charset); }
-		public static string DecodeBytes(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
-		public static string CharsetText(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
-		public static string ToText(byte[] data, string charset) { return ByteEncoder.e(data, charset); }
+		public static byte[] GetEncodedBytes(string text, string charset) { return ByteEncoder.ToBytes(text, charset); }
+		public static byte[] ToCharsetBytes(string text, string charset) { return ByteEncoder.ToBytes(text, charset); }
+		public static string DecodeBytes(byte[] data, string charset) { return ByteEncoder.GetString(data, charset); }
+		public static string CharsetText(byte[] data, string charset) { return ByteEncoder.GetString(data, charset); }
+		public static string ToText(byte[] data, string charset) { return ByteEncoder.GetString(data, charset); }
 		/// <summary>Bytes and chars one for one (the raw wire text).</summary>
 		public static byte[] GetRawBytes(string text) { return TextFormat.RawBytes(text); }
 		public static byte[] ToRawBytes(string text) { return TextFormat.RawBytes(text); }

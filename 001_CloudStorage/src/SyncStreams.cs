@@ -3,7 +3,7 @@ using System.IO;
 namespace CloudStorage {
 	/// <summary>Receives TextCodec's progress (percent done).</summary>
 	internal interface ProgressSink {
-		void C(int percent);
+		void OnProgress(int percent);
 	}
 
 	/// <summary>Bytes to read from memory.</summary>
@@ -46,7 +46,7 @@ namespace CloudStorage {
 		public override int Read(byte[] buffer, int offset, int count) { int n = base.Read(buffer, offset, count); if (n > 0) read += n; return n; }
 		public override int ReadByte() { int b = base.ReadByte(); if (b >= 0) read++; return b; }
 		/// <summary>The bytes read so far.</summary>
-		public int W() { return read; }
+		public int BytesRead() { return read; }
 	}
 
 	/// <summary>A file to write decoded data to: refused when it exists and overwriting is off, and when it
@@ -65,7 +65,7 @@ namespace CloudStorage {
 			written += count;
 		}
 		/// <summary>The bytes written so far.</summary>
-		public int v() { return written; }
+		public int BytesWritten() { return written; }
 	}
 
 	/// <summary>A running CRC-32 (IEEE, as yEnc uses it).</summary>
@@ -78,9 +78,9 @@ namespace CloudStorage {
 			return t;
 		}
 		/// <summary>Adds one byte.</summary>
-		public void g(int value) { crc = Table[(crc ^ (uint)value) & 0xFF] ^ (crc >> 8); }
+		public void Add(int value) { crc = Table[(crc ^ (uint)value) & 0xFF] ^ (crc >> 8); }
 		/// <summary>The CRC of the bytes added.</summary>
-		public long Oh() { return crc ^ 0xFFFFFFFF; }
+		public long Value() { return crc ^ 0xFFFFFFFF; }
 		public void Reset() { crc = 0xFFFFFFFF; }
 	}
 }

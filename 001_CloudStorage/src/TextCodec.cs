@@ -671,7 +671,7 @@ namespace CloudStorage
                         }
                         if (input is HeaderReader)
                         {
-                            decodedSize = ((HeaderReader)input).W();
+                            decodedSize = ((HeaderReader)input).BytesRead();
                         }
                         if (output is ByteCollector)
                         {
@@ -790,7 +790,7 @@ namespace CloudStorage
                         }
                         if (output is FileSink)
                         {
-                            decodedSize = ((FileSink)output).v();
+                            decodedSize = ((FileSink)output).BytesWritten();
                         }
                         if (output is ByteCollector)
                         {
@@ -2910,7 +2910,7 @@ namespace CloudStorage
             }
             catch (Exception ex)
             {
-                throw new ServiceException(19, ServiceException.C(ex));
+                throw new ServiceException(19, ServiceException.ErrorMessage(ex));
             }
         }
 
@@ -2947,7 +2947,7 @@ namespace CloudStorage
             string text = "=yend size=" + size.ToString();
             if (crc != null)
             {
-                text += " crc32=" + ByteArrayHelper.ToHex(crc.Oh(), 4, upperCaseHex);
+                text += " crc32=" + ByteArrayHelper.ToHex(crc.Value(), 4, upperCaseHex);
             }
             return text;
         }
@@ -2959,10 +2959,10 @@ namespace CloudStorage
 
         string YencPartEndLine(long part, long size, CrcState partCrc, CrcState totalCrc)
         {
-            string text = "=yend size=" + size.ToString() + " part=" + part.ToString() + " pcrc32=" + ByteArrayHelper.ToHex(partCrc.Oh(), 4, upperCaseHex);
+            string text = "=yend size=" + size.ToString() + " part=" + part.ToString() + " pcrc32=" + ByteArrayHelper.ToHex(partCrc.Value(), 4, upperCaseHex);
             if (totalCrc != null)
             {
-                text += " crc32=" + ByteArrayHelper.ToHex(totalCrc.Oh(), 4, upperCaseHex);
+                text += " crc32=" + ByteArrayHelper.ToHex(totalCrc.Value(), 4, upperCaseHex);
             }
             return text;
         }
@@ -2981,11 +2981,11 @@ namespace CloudStorage
                 }
                 if (partCrc != null)
                 {
-                    partCrc.g(c);
+                    partCrc.Add(c);
                 }
                 if (totalCrc != null)
                 {
-                    totalCrc.g(c);
+                    totalCrc.Add(c);
                 }
                 byte encoded = (byte)(c + 42);
                 if (encoded == 61 || encoded == 0 || encoded == 10 || encoded == 13)
@@ -3088,7 +3088,7 @@ namespace CloudStorage
 
         void VerifyCrc(string line, string key, CrcState crc)
         {
-            if (ReadTrailerValue(line, key) != (int)crc.Oh())
+            if (ReadTrailerValue(line, key) != (int)crc.Value())
             {
                 throw new ServiceException(1, "Protocol error. Failed CRC32 verification.");
             }
@@ -3103,10 +3103,10 @@ namespace CloudStorage
                 {
                     value -= 42;
                     output.Write(value);
-                    partCrc.g(value);
+                    partCrc.Add(value);
                     if (totalCrc != null)
                     {
-                        totalCrc.g(value);
+                        totalCrc.Add(value);
                     }
                 }
                 catch (System.Exception ex)
@@ -3217,7 +3217,7 @@ namespace CloudStorage
         {
             if (progressSink != null)
             {
-                progressSink.C(percent);
+                progressSink.OnProgress(percent);
             }
         }
 

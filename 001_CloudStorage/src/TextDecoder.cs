@@ -6,12 +6,12 @@ namespace CloudStorage {
 		public TextDecoder(string charset) { this.charset = charset ?? ""; }
 
 		/// <summary>The charset's name.</summary>
-		public string q() { return charset; }
+		public string GetCharset() { return charset; }
 		/// <summary>Sets the charset.</summary>
-		public void D(string name) { charset = name ?? ""; }
-		public void W(string name) { D(name); }
-		public byte[] o(string text) { return ByteEncoder.v(text, charset); }
-		public string Y(byte[] data) { return ByteEncoder.e(data, charset); }
+		public void SetCharset(string name) { charset = name ?? ""; }
+		public void SetName(string name) { SetCharset(name); }
+		public byte[] Encode(string text) { return ByteEncoder.ToBytes(text, charset); }
+		public string Decode(byte[] data) { return ByteEncoder.GetString(data, charset); }
 		/// <summary>The charset's .NET encoding (UTF-8 when the name is unknown).</summary>
 		public System.Text.Encoding GetEncoding() {
 			try {
@@ -21,10 +21,10 @@ namespace CloudStorage {
 			}
 		}
 		/// <summary>Decodes count bytes of data from offset.</summary>
-		public string I(byte[] data, int offset, int count) {
+		public string Decode(byte[] data, int offset, int count) {
 			byte[] part = new byte[count];
 			System.Buffer.BlockCopy(data, offset, part, 0, count);
-			return Y(part);
+			return Decode(part);
 		}
 	}
 }

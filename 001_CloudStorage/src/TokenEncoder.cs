@@ -6,7 +6,7 @@ namespace CloudStorage {
 		private static readonly byte[] NtlmSignature = { (byte)'N', (byte)'T', (byte)'L', (byte)'M', (byte)'S', (byte)'S', (byte)'P', 0 };
 
 		/// <summary>True when the base64 token is a Kerberos/SPNEGO token, false for an NTLMSSP message or text that is not base64.</summary>
-		public static bool b(string token) {
+		public static bool IsKerberos(string token) {
 			byte[] data;
 			try {
 				data = Convert.FromBase64String(token ?? "");

@@ -91,8 +91,8 @@ namespace CloudStorage {
       TempPathBuffer.Clear();
       await ((CharsetHolder)this).J("AlwaysFireStartTransfer=True");
       AllowTransferEventOnly = false;
-      awn.D("utf-8");
-      awn.W("utf-8");
+      awn.SetCharset("utf-8");
+      awn.SetName("utf-8");
     }
 
     // ——— get methods ————————————————————————————
@@ -1193,7 +1193,7 @@ namespace CloudStorage {
     }
 
     protected internal async System.Threading.Tasks.Task SendRequestAsync2(string command, int expectedCode, string body, bool flag) {
-      await SendChunkAsync(command, expectedCode, awn.o(body), -1, flag);
+      await SendChunkAsync(command, expectedCode, awn.Encode(body), -1, flag);
     }
 
     protected internal virtual void ResetRequestState() {
@@ -1209,8 +1209,8 @@ namespace CloudStorage {
 
     protected internal void ReadBodyText(TextBuffer2 output) {
       byte[] body = tb();
-      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.I(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
-      else output.Set(awn.Y(body));
+      if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.Decode(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
+      else output.Set(awn.Decode(body));
     }
 
     protected internal virtual void OnRetryRequired() {

@@ -479,7 +479,7 @@ namespace CloudStorage {
         // content.
         if (!StringUtil2.IsNullOrEmpty(detectedEncoding)) {
           if (!isUtf16) return;
-          header.J(new byte[] { (byte)b2, (byte)b3 });
+          header.Put(new byte[] { (byte)b2, (byte)b3 });
         }
         else {
           // Without a mark, "<?" encoded as 00 3C 00 3F is UTF-16BE and as 3C 00 3F 00 is
@@ -493,7 +493,7 @@ namespace CloudStorage {
           else {
             detectedEncoding = "UTF-8";
           }
-          header.J(new byte[] { (byte)b0, (byte)b1, (byte)b2, (byte)b3 });
+          header.Put(new byte[] { (byte)b0, (byte)b1, (byte)b2, (byte)b3 });
         }
         byte current = 0;
         // Reads up to the first '>' byte. For a multi-byte encoding that byte may fall inside a
@@ -543,7 +543,7 @@ namespace CloudStorage {
           file = new FileUploadStream(path);
           await DetectEncodingAsync(file);
           e(detectedEncoding);
-          reader = CollectionUtil.r((IAuthMethod)(System.IO.Stream)new StreamAdapter((System.IO.Stream)file), base.C());
+          reader = CollectionUtil.OpenReader((IAuthMethod)(System.IO.Stream)new StreamAdapter((System.IO.Stream)file), base.C());
           char[] chunk = new char[10000];
           int count = 0;
           while ((count = await reader.ReadAsync(chunk, 0, chunk.Length)) > 0) {

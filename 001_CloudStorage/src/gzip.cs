@@ -394,7 +394,7 @@ namespace CloudStorage
                     }
                     else
                     {
-                        CollectionUtil.n(syncRoot, 20);
+                        CollectionUtil.WaitAsync(syncRoot, 20);
                     }
                 }
             }
@@ -432,7 +432,7 @@ namespace CloudStorage
             {
                 chunks.Add(StringUtil2.Copy(buffer, offset, count));
                 buffered = buffered + count;
-                while (buffered > 8388608) { CollectionUtil.n(syncRoot, 20); }
+                while (buffered > 8388608) { CollectionUtil.WaitAsync(syncRoot, 20); }
             }
         }
 
@@ -471,7 +471,7 @@ namespace CloudStorage
                     }
                     else
                     {
-                        CollectionUtil.n(syncRoot, 20);
+                        CollectionUtil.WaitAsync(syncRoot, 20);
                         connection.GG();
                     }
                 }
@@ -498,7 +498,7 @@ namespace CloudStorage
                 {
                     if (buffered < 8388608)
                         connection.GG();
-                    CollectionUtil.n(syncRoot, 20);
+                    CollectionUtil.WaitAsync(syncRoot, 20);
                 }
             }
         }

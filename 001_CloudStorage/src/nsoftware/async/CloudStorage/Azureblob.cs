@@ -260,7 +260,7 @@ namespace nsoftware.async.CloudStorage {
       // Polls the finished flag on syncObj in 10 ms steps. If the target context never runs posted
       // work (its thread is blocked waiting on this one), this loop never ends.
       while (!finished) {
-        global::CloudStorage.CollectionUtil.n(syncObj, 10);
+        global::CloudStorage.CollectionUtil.WaitAsync(syncObj, 10);
       }
       if (handlerError != null) throw handlerError;
     }}
@@ -343,8 +343,8 @@ namespace nsoftware.async.CloudStorage {
     public string BlobData {
       // Text is decoded with the component's current charset. If the charset changes between a set
       // and a get, the same bytes can read back as different text.
-      get { try { return global::CloudStorage.ByteEncoder.e(obj.C(), ((global::CloudStorage.CharsetHolder)(obj)).C()); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
-      set { try { obj.e(global::CloudStorage.ByteEncoder.v(value, ((global::CloudStorage.CharsetHolder)(obj)).C())); } catch(global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
+      get { try { return global::CloudStorage.ByteEncoder.GetString(obj.C(), ((global::CloudStorage.CharsetHolder)(obj)).C()); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
+      set { try { obj.e(global::CloudStorage.ByteEncoder.ToBytes(value, ((global::CloudStorage.CharsetHolder)(obj)).C())); } catch(global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
     }
     /// <summary>
     /// Stores length bytes starting at offset of value. The range must fit inside value for

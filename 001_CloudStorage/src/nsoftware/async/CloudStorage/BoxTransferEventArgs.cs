@@ -26,7 +26,7 @@ namespace nsoftware.@async.CloudStorage {
         /// Charset holds at that moment.
         /// </summary>
         public string Text {
-        	get{ return ByteEncoder.e( TextB, Charset); }
+        	get{ return ByteEncoder.GetString( TextB, Charset); }
         }
 
         internal string Charset;        

@@ -36,7 +36,7 @@ namespace nsoftware.async.CloudStorage {
       get {
         // Text is decoded from TextB with Charset on every read and is never cached, so a change
         // to Charset after the event is raised changes what this returns.
-        return global::CloudStorage.ByteEncoder.e(TextB, Charset);
+        return global::CloudStorage.ByteEncoder.GetString(TextB, Charset);
       }
     }
 

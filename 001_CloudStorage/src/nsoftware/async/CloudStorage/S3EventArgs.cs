@@ -51,7 +51,7 @@ namespace nsoftware.async.CloudStorage {
 		public long BytesTransferred { get; }
 		public int PercentDone { get; }
 		public byte[] TextB { get; }
-		public string Text { get { return global::CloudStorage.ByteEncoder.e(TextB, "UTF-8"); } }
+		public string Text { get { return global::CloudStorage.ByteEncoder.GetString(TextB, "UTF-8"); } }
 	}
 
 	/// <summary>Event data of S3: the server's certificate during the TLS handshake; set Accept to accept a certificate that did not verify.</summary>

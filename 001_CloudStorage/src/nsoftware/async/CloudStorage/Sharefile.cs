@@ -310,7 +310,7 @@ namespace nsoftware.@async.CloudStorage {
 				// behave like a synchronous one. If the target context is serviced by a thread
 				// that is itself waiting on this component, this loop never ends.
 				while (!finished) {
-					CollectionUtil.n(syncObj, 10);
+					CollectionUtil.WaitAsync(syncObj, 10);
 				}
 				if (handlerError != null) {
 					throw handlerError;
@@ -540,14 +540,14 @@ namespace nsoftware.@async.CloudStorage {
 					// The string form is the same stored bytes decoded with the component's
 					// charset, so the getter and setter of the string and byte forms share one
 					// buffer.
-					return ByteEncoder.e(obj.Z(), ((CharsetHolder)obj).C());
+					return ByteEncoder.GetString(obj.Z(), ((CharsetHolder)obj).C());
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
 
 			set {
 				try {
-					obj.I(ByteEncoder.v(value, ((CharsetHolder)obj).C()));
+					obj.I(ByteEncoder.ToBytes(value, ((CharsetHolder)obj).C()));
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}

@@ -25,7 +25,7 @@ namespace nsoftware.@async.CloudStorage {
 	}
 
 	public class SharefileSSLServerAuthenticationEventArgs : EventArgs {
-		public string CertEncoded { get { return ByteEncoder.e(_CertEncodedB, Charset); } }
+		public string CertEncoded { get { return ByteEncoder.GetString(_CertEncodedB, Charset); } }
 		public byte[] CertEncodedB { get { return _CertEncodedB; } }
 		public string CertSubject { get { return _CertSubject; } }
 		public string CertIssuer { get { return _CertIssuer; } }
@@ -59,7 +59,7 @@ namespace nsoftware.@async.CloudStorage {
 		public long BytesTransferred { get { return _BytesTransferred; } }
 		public int PercentDone { get { return _PercentDone; } }
 		public byte[] TextB { get { return _TextB; } }
-		public string Text { get { return ByteEncoder.e(_TextB, Charset); } }
+		public string Text { get { return ByteEncoder.GetString(_TextB, Charset); } }
 
 		internal string Charset;
 		internal int _Direction;
