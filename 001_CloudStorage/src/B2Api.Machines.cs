@@ -1287,7 +1287,7 @@ namespace CloudStorage {
 					await c.SendCommandAsync(url.GetText(), 1, "");
 					string path = "/json/files";
 					int count = 0;
-					if (c.ResponseJson.cU(path)) {
+					if (c.ResponseJson.HasXPath(path)) {
 						c.SelectPath(path);
 						count = c.C();
 					}
@@ -1479,14 +1479,14 @@ namespace CloudStorage {
 				// MetadataList, and with FilterByType (a single bucket asked for) they are also kept in the file info list.
 				B2Api c = Client;
 				string path = "/json/buckets";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					BucketEntry bucket = new BucketEntry(c.Text(item + "/bucketId"), c.Text(item + "/bucketName"), c.Text(item + "/bucketType"), c.Number(item + "/revision"));
 					c.cwd.Add(bucket);
 					c.FireBucketList(bucket.p(), bucket.b(), bucket.GetBucketType(), bucket.GetRevision());
-					if (IncludeBucketInfo && c.ResponseJson.cU(item + "/bucketInfo")) c.AddMetadataList(item + "/bucketInfo", bucket.b(), bucket.p(), FilterByType ? c.cwf : null);
+					if (IncludeBucketInfo && c.ResponseJson.HasXPath(item + "/bucketInfo")) c.AddMetadataList(item + "/bucketInfo", bucket.b(), bucket.p(), FilterByType ? c.cwf : null);
 				}
 				await Task.FromResult(0);
 			}
@@ -1530,7 +1530,7 @@ namespace CloudStorage {
 				// fileInfo fields go to MetadataList (the events as GetFileInfo raises them).
 				B2Api c = Client;
 				string path = "/json/files";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
@@ -1538,7 +1538,7 @@ namespace CloudStorage {
 					await c.FetchApiResult(item, file);
 					c.cwe.Add(file);
 					c.FireFileList(file.l(), file.F(), file.v(), file.e(), file.a(), file.q(), file.o(), file.D(), file.T());
-					if (c.cws && c.ResponseJson.cU(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
+					if (c.cws && c.ResponseJson.HasXPath(item + "/fileInfo")) c.AddMetadataList(item + "/fileInfo", file.v(), file.l(), null);
 				}
 			}
 
@@ -1631,7 +1631,7 @@ namespace CloudStorage {
 			private async Task RunAsync() {
 				B2Api c = Owner;
 				string path = "/json/parts";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";

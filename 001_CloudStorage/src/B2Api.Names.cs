@@ -107,7 +107,7 @@ namespace CloudStorage {
 
 		/// <summary>Reads the value at a JSON path into value when it is there (and, with skipNull, not null).</summary>
 		private async Task<bool> a(string path, bool skipNull, TextBuffer2 value) {
-			if (!await TrySelectAsync(path) || (skipNull && ResponseJson.v != null && ResponseJson.v.e() == 5)) return false;
+			if (!await TrySelectAsync(path) || (skipNull && ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5)) return false;
 			value.Set(GetResponseText());
 			return true;
 		}
@@ -167,7 +167,7 @@ namespace CloudStorage {
 		/// <summary>The application keys of a b2_list_keys answer: each one kept and given to the AppKeyList event.</summary>
 		private Task pY() {
 			string path = "/json/keys";
-			if (!ResponseJson.cU(path)) return Task.FromResult(0);
+			if (!ResponseJson.HasXPath(path)) return Task.FromResult(0);
 			SelectPath(path);
 			for (int count = C(), index = 1; index <= count; index++) {
 				string item = path + "/[" + index + "]";
@@ -175,7 +175,7 @@ namespace CloudStorage {
 				key.e(Text(item + "/applicationKeyId"));
 				key.W(Text(item + "/keyName"));
 				StringList2 capabilities = new StringList2();
-				if (ResponseJson.cU(item + "/capabilities")) {
+				if (ResponseJson.HasXPath(item + "/capabilities")) {
 					SelectPath(item + "/capabilities");
 					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
 				}
@@ -194,9 +194,9 @@ namespace CloudStorage {
 		}
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
-			if (!ResponseJson.cU(path)) return "";
+			if (!ResponseJson.HasXPath(path)) return "";
 			SelectPath(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
+			return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5 ? "" : GetResponseText();
 		}
 		/// <summary>The number at a JSON path (0 when absent or null).</summary>
 		private long Number(string path) {

@@ -15,8 +15,8 @@ namespace CloudStorage {
 
 		/// <summary>True when the response JSON has a value at path; it is then selected.</summary>
 		public Task<bool> TrySelectAsync(string path) {
-			bool found = ResponseJson.cU(path);
-			if (found) ResponseJson.cY(path);
+			bool found = ResponseJson.HasXPath(path);
+			if (found) ResponseJson.SelectXPath(path);
 			return Task.FromResult(found);
 		}
 		/// <summary>TrySelectAsync() of a path under a prefix (an element such as "/json/value/[2]").</summary>
@@ -32,9 +32,9 @@ namespace CloudStorage {
 		/// <summary>The selected JSON value as a number.</summary>
 		public int GetResponseInt() { return (int)GetResponseLong(); }
 		/// <summary>Drops the parsed response.</summary>
-		public void r() { ResponseJson.r(); }
+		public void r() { ResponseJson.Reset(); }
 		/// <summary>The selected JSON value is null.</summary>
-		public bool pJ() { return ResponseJson.v != null && ResponseJson.v.e() == 5; }
+		public bool pJ() { return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5; }
 		/// <summary>The selected JSON value is true.</summary>
 		public new bool v() { return S(); }
 
@@ -113,11 +113,11 @@ namespace CloudStorage {
 		public JsonBodyReader(XmlReader reader) { this.reader = reader; }
 
 		public void Load(string value) { text = value ?? ""; }
-		public Task ParseAsync() { return reader.cM(text); }
-		public void SelectPath(string path) { reader.cY(path); }
+		public Task ParseAsync() { return reader.ParseAsync(text); }
+		public void SelectPath(string path) { reader.SelectXPath(path); }
 		public string GetText() { return reader.GetXText(); }
-		public JsonNode GetNode() { return reader.v; }
+		public JsonNode GetNode() { return reader.Current; }
 		/// <summary>Reads JSON (true).</summary>
-		public void e(bool json) { reader.b(json); }
+		public void e(bool json) { reader.SetJsonMode(json); }
 	}
 }

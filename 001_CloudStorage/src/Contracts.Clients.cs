@@ -59,10 +59,10 @@ namespace CloudStorage {
 			string text = response.GetText();
 			string message = text;
 			try {
-				await ResponseJson.cM(text);
+				await ResponseJson.ParseAsync(text);
 				foreach (string path in new[] { "/json/error/message", "/json/message", "/json/error_description", "/json/error_summary", "/json/error" }) {
-					if (ResponseJson.cU(path)) {
-						ResponseJson.cY(path);
+					if (ResponseJson.HasXPath(path)) {
+						ResponseJson.SelectXPath(path);
 						message = ResponseJson.GetXText();
 						break;
 					}
@@ -74,8 +74,8 @@ namespace CloudStorage {
 		/// <summary>A JSON response body goes into the reader; any other body leaves it empty.</summary>
 		protected internal virtual async Task ParseResponseAsync(TextBuffer2 response) {
 			string text = response.GetText().Trim();
-			ResponseJson.r();
-			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.cM(text);
+			ResponseJson.Reset();
+			if (text.StartsWith("{", StringComparison.Ordinal) || text.StartsWith("[", StringComparison.Ordinal)) await ResponseJson.ParseAsync(text);
 		}
 		protected internal virtual Task<string> ProcessRequestAsync(CommandRequest request) { return GetConfigValueAsync(request); }
 		public virtual Task ReinitializeAsync() {
@@ -121,7 +121,7 @@ namespace CloudStorage {
 		/// <summary>Authorizes the account (AuthorizeAsync).</summary>
 		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
 		/// <summary>The number of children of the selected JSON node.</summary>
-		public new int C() { return ResponseJson.Lm(); }
+		public new int C() { return ResponseJson.GetChildCount(); }
 		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
 		public Task f(string name, string value, int type) {
@@ -169,7 +169,7 @@ namespace CloudStorage {
 		public void ResetRequest() { ResetRequestState(); }
 		/// <summary>The selected JSON value is true.</summary>
 		public new bool S() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
-		public void SelectPath(string path) { ResponseJson.cY(path); }
+		public void SelectPath(string path) { ResponseJson.SelectXPath(path); }
 		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
 		/// <summary>A body is read for every request but HEAD.</summary>

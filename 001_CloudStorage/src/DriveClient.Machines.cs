@@ -1680,7 +1680,7 @@ namespace CloudStorage {
 				// Each change of the answer is read by ProcessChangeStateMachine, kept and given to ChangeList.
 				DriveClient c = client;
 				string path = "/json/changes";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
@@ -1778,7 +1778,7 @@ namespace CloudStorage {
 				// Each permission of the answer is read by PermissionFlagsStateMachine, kept and given to PermissionList.
 				DriveClient c = client;
 				string path = "/json/permissions";
-				if (!c.ResponseJson.cU(path)) return;
+				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
 				for (int count = c.C(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();

@@ -157,9 +157,9 @@ namespace CloudStorage {
 
 		/// <summary>The text at a JSON path ("" when absent or null).</summary>
 		private string Text(string path) {
-			if (!ResponseJson.cU(path)) return "";
+			if (!ResponseJson.HasXPath(path)) return "";
 			SelectPath(path);
-			return ResponseJson.v != null && ResponseJson.v.e() == 5 ? "" : GetResponseText();
+			return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5 ? "" : GetResponseText();
 		}
 
 		/// <summary>The JSON body writer of the Drive calls (metadata of an upload, trashed flag).</summary>
@@ -179,8 +179,8 @@ namespace CloudStorage {
 			private string text = "";
 			public JsonInput(XmlReader reader) { this.reader = reader; }
 			public void SetInput(string value) { text = value ?? ""; }
-			public Task ParseAsync() { return reader.cM(text); }
-			public void SetXPath(string path) { reader.cY(path); }
+			public Task ParseAsync() { return reader.ParseAsync(text); }
+			public void SetXPath(string path) { reader.SelectXPath(path); }
 			public string GetValue() { return reader.GetXText(); }
 		}
 	}

@@ -1748,8 +1748,8 @@ namespace CloudStorage
 		{
 			// Parsers are reset before each request so no previous reply's values are read.
 			isJson = false;
-			jsonReader.r();
-			jsonReader.b(true);
+			jsonReader.Reset();
+			jsonReader.SetJsonMode(true);
 			xmlParser.ia();
 			xmlParser.jp(true);
 
@@ -1792,7 +1792,7 @@ namespace CloudStorage
 					isJson = IsJsonResponse();
 					if (isJson)
 					{
-						await jsonReader.cM(body.GetText());
+						await jsonReader.ParseAsync(body.GetText());
 						TextBuffer2 value = new TextBuffer2();
 						ReadPath("/json/code", value);
 						if (value.Length() > 0)
@@ -1828,7 +1828,7 @@ namespace CloudStorage
 				isJson = IsJsonResponse();
 				if (isJson)
 				{
-					await jsonReader.cM(StringUtil2.RawString(tb()));
+					await jsonReader.ParseAsync(StringUtil2.RawString(tb()));
 				}
 				else if (IsXmlResponse())
 				{
@@ -1860,10 +1860,10 @@ namespace CloudStorage
 			result.Clear();
 			if (isJson)
 			{
-				if (jsonReader.cU(path))
+				if (jsonReader.HasXPath(path))
 				{
-					jsonReader.cY(path);
-					result.Set(jsonReader.Lh());
+					jsonReader.SelectXPath(path);
+					result.Set(jsonReader.GetXJson());
 					// A JSON null becomes an empty value, and surrounding quotes are stripped.
 					if (result.EqualsIgnoreCase("null"))
 					{
@@ -1882,8 +1882,8 @@ namespace CloudStorage
 		{
 			if (isJson)
 			{
-				jsonReader.cY(path);
-				return jsonReader.Lm();
+				jsonReader.SelectXPath(path);
+				return jsonReader.GetChildCount();
 			}
 			else
 			{

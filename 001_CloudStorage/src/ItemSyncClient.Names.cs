@@ -110,8 +110,8 @@ namespace CloudStorage {
 
     /// <summary>Selects the answer's value at key; false when the answer has none.</summary>
     private Task<bool> TryReadAsync(string key) {
-      if (!ResponseJson.cU(key)) return Task.FromResult(false);
-      ResponseJson.cY(key);
+      if (!ResponseJson.HasXPath(key)) return Task.FromResult(false);
+      ResponseJson.SelectXPath(key);
       return Task.FromResult(true);
     }
 
@@ -135,10 +135,10 @@ namespace CloudStorage {
       private string input = "";
       private bool selected;
       public void SetInput(string text) { input = text ?? ""; }
-      public Task ParseAsync() { return reader.cM(input); }
+      public Task ParseAsync() { return reader.ParseAsync(input); }
       public void SetXPath(string path) {
-        selected = reader.cU(path);
-        if (selected) reader.cY(path);
+        selected = reader.HasXPath(path);
+        if (selected) reader.SelectXPath(path);
       }
       public string GetXText() { return selected ? reader.GetXText() : ""; }
     }

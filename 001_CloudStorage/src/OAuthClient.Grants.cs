@@ -23,15 +23,15 @@ namespace CloudStorage {
 			// The reply is accepted only if it is a JSON object. Any other text raises 811 and
 			// includes the raw reply.
 			if (ResponseText.StartsWith("{",StringComparison.Ordinal)) {
-				this.jsonReader.D();
-				this.jsonReader.b(true);
-				this.jsonReader.x(true);
-				await this.jsonReader.cM(ResponseText);
-				this.jsonReader.cY("/");
-				JsonNode Node = this.jsonReader.v.S();
+				this.jsonReader.Clear();
+				this.jsonReader.SetJsonMode(true);
+				this.jsonReader.SetBuildTree(true);
+				await this.jsonReader.ParseAsync(ResponseText);
+				this.jsonReader.SelectXPath("/");
+				JsonNode Node = this.jsonReader.Current.GetFirstChild();
 				while (Node != null) {
-					this.responseFields.Add(new HttpHeader(Node.M(),Node.Z(),false));
-					Node = Node.n();
+					this.responseFields.Add(new HttpHeader(Node.GetName(),Node.GetValue(),false));
+					Node = Node.GetNext();
 				}
 			}
 			else {
@@ -64,10 +64,10 @@ namespace CloudStorage {
 							// access token set above is still kept.
 							continue;
 						}
-						this.JwtXPathSettings.D();
-						this.JwtXPathSettings.b(true);
-						this.JwtXPathSettings.x(true);
-						await this.JwtXPathSettings.cM(this.JwtPayload);
+						this.JwtXPathSettings.Clear();
+						this.JwtXPathSettings.SetJsonMode(true);
+						this.JwtXPathSettings.SetBuildTree(true);
+						await this.JwtXPathSettings.ParseAsync(this.JwtPayload);
 					}
 				}
 				else if (FieldName.Equals("refresh_token")) {

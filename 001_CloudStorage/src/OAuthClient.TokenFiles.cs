@@ -322,21 +322,21 @@ namespace CloudStorage {
       string errorDescription = "";
       responseText = responseText.Trim();
       if (responseText.StartsWith("{", StringComparison.Ordinal)) {
-        jsonReader.D();
-        jsonReader.b(true);
-        jsonReader.x(true);
-        await jsonReader.cM(responseText);
-        jsonReader.cY("/");
-        JsonNode jsonNode = jsonReader.v.S();
+        jsonReader.Clear();
+        jsonReader.SetJsonMode(true);
+        jsonReader.SetBuildTree(true);
+        await jsonReader.ParseAsync(responseText);
+        jsonReader.SelectXPath("/");
+        JsonNode jsonNode = jsonReader.Current.GetFirstChild();
         while (jsonNode != null) {
-          string key = jsonNode.M().ToLower(System.Globalization.CultureInfo.InvariantCulture);
-          string value = jsonNode.Z();
+          string key = jsonNode.GetName().ToLower(System.Globalization.CultureInfo.InvariantCulture);
+          string value = jsonNode.GetValue();
           if (key.Equals("error")) {
             errorDescription = value;
           }
           TokenInfoFields.Add(key);
           TokenInfoValues.Add(value);
-          jsonNode = jsonNode.n();
+          jsonNode = jsonNode.GetNext();
         }
       } else {
         // Any non-JSON body, including an empty one after trimming, is reported as error 811.

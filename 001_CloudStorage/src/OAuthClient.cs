@@ -543,17 +543,17 @@ namespace CloudStorage {
             json = json.Trim();
             if ((json.StartsWith("{", StringComparison.Ordinal) == true))
             {
-                this.jsonReader.D();
-                this.jsonReader.b(true);
-                this.jsonReader.x(true);
-                await this.jsonReader.cM(json);
+                this.jsonReader.Clear();
+                this.jsonReader.SetJsonMode(true);
+                this.jsonReader.SetBuildTree(true);
+                await this.jsonReader.ParseAsync(json);
                 string valuePath;
                 valuePath = "/json/value";
-                if ((this.jsonReader.cU(valuePath) == true))
+                if ((this.jsonReader.HasXPath(valuePath) == true))
                 {
-                    this.jsonReader.cY(valuePath);
+                    this.jsonReader.SelectXPath(valuePath);
                     int count;
-                    count = this.jsonReader.Lm();
+                    count = this.jsonReader.GetChildCount();
                     int index;
                     index = 1;
                     // The array positions are 1-based, so the loop runs from 1 through count
@@ -562,7 +562,7 @@ namespace CloudStorage {
                     {
                         string itemPath;
                         itemPath = String.Concat(valuePath, ("/["), index.ToString(), ("]"));
-                        this.jsonReader.cY(itemPath);
+                        this.jsonReader.SelectXPath(itemPath);
                         string capability;
                         capability = this.GetJsonField(("capability"));
                         string apiVersion;

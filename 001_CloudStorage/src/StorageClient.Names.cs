@@ -86,7 +86,7 @@ namespace CloudStorage {
 		private Task WriteArrayAsync(string name, StringList2 values, int type) { return JsonBody.WriteArrayAsync(name, values, type); }
 		/// <summary>The selected JSON array's values.</summary>
 		private void M(StringList2 values) {
-			for (JsonNode node = ResponseJson.v == null ? null : ResponseJson.v.S(); node != null; node = node.n()) values.Add(node.Z());
+			for (JsonNode node = ResponseJson.Current == null ? null : ResponseJson.Current.GetFirstChild(); node != null; node = node.GetNext()) values.Add(node.GetValue());
 		}
 		/// <summary>A content digest of data (or the file): SHA-1, base64 unless hex, as Box's Digest and Content-MD5 take it.</summary>
 		private void ComputeDigest(ByteBuffer2 data, string fileName, bool hexOutput, bool sha1, TextBuffer2 output) {

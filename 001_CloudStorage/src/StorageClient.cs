@@ -513,15 +513,15 @@ namespace CloudStorage
             this.SelectPath(path);
             // Every item created from this entry shares the $parent, $scope and $template values
             // read above.
-            for (JsonNode node = JsonDocument.GetNode().S(); null != node; node = node.n())
+            for (JsonNode node = JsonDocument.GetNode().GetFirstChild(); null != node; node = node.GetNext())
             {
-                if (l("$", node.M(), 1) != 0)
+                if (l("$", node.GetName(), 1) != 0)
                 {
                     ItemFilter item = new ItemFilter();
                     item.e(parent.GetText());
                     item.SetIncludePattern(scope.GetText());
                     item.SetExcludePattern(template.GetText());
-                    item.K(node.M());
+                    item.K(node.GetName());
                     ApplyMetadataType(node, item);
                     metadataItems.Add(item);
                     FireMetadataList(item.C(), item.p(), item.T(), item.GetIncludePattern(), item.GetExcludePattern(), item.K());
@@ -533,7 +533,7 @@ namespace CloudStorage
         {
             // Kinds 2 and 4 keep the default type and take the node's own value. Kind 5 leaves the
             // item's value unset. An unknown kind fails with error 600.
-            switch (node.e())
+            switch (node.GetKind())
             {
                 case 2:
                 case 4:
@@ -549,12 +549,12 @@ namespace CloudStorage
                     // only written once something is already in the buffer, so "a", "", "b" gives
                     // "a,b" with no stray separators.
                     TextBuffer2 values = new TextBuffer2();
-                    for (JsonNode child = node.S(); null != child; child = child.n())
+                    for (JsonNode child = node.GetFirstChild(); null != child; child = child.GetNext())
                     {
-                        if (base.GetLength(child.Z()) > 0)
+                        if (base.GetLength(child.GetValue()) > 0)
                         {
                             if (values.Length() > 0) values.Append(',');
-                            values.Append(child.Z());
+                            values.Append(child.GetValue());
                         }
                     }
                     item.J(values.GetText());
@@ -563,7 +563,7 @@ namespace CloudStorage
                     throw new ApiException(600, "Could not parse metadata item type.");
             }
 
-            item.J(node.Z());
+            item.J(node.GetValue());
         }
 
         TextBuffer2 clientCreatedTime = new TextBuffer2();

@@ -23,15 +23,15 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The kind: 0 object, 1 array, 2 string, 3 number, 4 boolean, 5 null.</summary>
-		public int e() { return kind; }
+		public int GetKind() { return kind; }
 		/// <summary>The field name.</summary>
-		public string M() { return name; }
+		public string GetName() { return name; }
 		/// <summary>The value as text: a string unquoted, a number or literal as written, an object or array as JSON.</summary>
-		public string Z() { return kind == 0 || kind == 1 ? ToJson() : text; }
+		public string GetValue() { return kind == 0 || kind == 1 ? ToJson() : text; }
 		/// <summary>The next sibling, or null.</summary>
-		public JsonNode n() { return next; }
+		public JsonNode GetNext() { return next; }
 		/// <summary>The first child, or null.</summary>
-		public JsonNode S() { return children.Count == 0 ? null : children[0]; }
+		public JsonNode GetFirstChild() { return children.Count == 0 ? null : children[0]; }
 
 		internal void Add(JsonNode child) {
 			child.parent = this;
@@ -107,22 +107,22 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The selected node.</summary>
-		public JsonNode v { get { return current; } }
+		public JsonNode Current { get { return current; } }
 
 		/// <summary>Drops the parsed document.</summary>
-		public void D() { r(); }
-		public void r() {
+		public void Clear() { Reset(); }
+		public void Reset() {
 			root = null;
 			current = null;
 			currentPath = "";
 		}
 		/// <summary>Read JSON (true).</summary>
-		public void b(bool json) { jsonMode = json; }
+		public void SetJsonMode(bool json) { jsonMode = json; }
 		/// <summary>Keep the parsed tree for path selection (true).</summary>
-		public void x(bool value) { buildTree = value; }
+		public void SetBuildTree(bool value) { buildTree = value; }
 
 		/// <summary>Parses a JSON text and selects its root.</summary>
-		public Task cM(string text) {
+		public Task ParseAsync(string text) {
 			if (!jsonMode) throw new ApiException(101, "Only JSON input is read.");
 			int position = 0;
 			JsonNode parsed = ParseValue(text ?? "", ref position, "json");
@@ -135,10 +135,10 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True when the path names a node of the document.</summary>
-		public bool cU(string path) { return Find(path) != null; }
+		public bool HasXPath(string path) { return Find(path) != null; }
 
 		/// <summary>Selects the node at the path; error 102 when there is none.</summary>
-		public void cY(string path) {
+		public void SelectXPath(string path) {
 			JsonNode node = Find(path);
 			if (node == null) throw new ApiException(102, "XPath not found: " + path + ".");
 			current = node;
@@ -146,17 +146,17 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The selected node as JSON text (a string keeps its quotes).</summary>
-		public string Lh() { return current == null ? "" : current.ToJson(); }
+		public string GetXJson() { return current == null ? "" : current.ToJson(); }
 		/// <summary>The number of children of the selected node.</summary>
-		public int Lm() { return current == null ? 0 : current.children.Count; }
+		public int GetChildCount() { return current == null ? 0 : current.children.Count; }
 		public string GetXPath() { return currentPath; }
-		public void SetXPath(string path) { cY(path); }
+		public void SetXPath(string path) { SelectXPath(path); }
 		/// <summary>The selected node's value (a string unquoted).</summary>
-		public string GetXText() { return current == null ? "" : current.Z(); }
+		public string GetXText() { return current == null ? "" : current.GetValue(); }
 		/// <summary>The value of a field of the selected node, "" when absent.</summary>
 		public string GetChildText(string name) {
 			if (current == null) return "";
-			foreach (JsonNode child in current.children) if (child.name == name) return child.Z();
+			foreach (JsonNode child in current.children) if (child.name == name) return child.GetValue();
 			return "";
 		}
 
