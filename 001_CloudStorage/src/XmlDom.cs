@@ -9,18 +9,18 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>An element name: prefix (e), local name (iqm), namespace URI (Q) and the name as written (d).</summary>
 	internal sealed class QualifiedName {
-		public readonly string e;
-		public readonly string iqm;
-		public string Q;
-		public readonly string d;
+		public readonly string Prefix;
+		public readonly string LocalName;
+		public string NamespaceUri;
+		public readonly string FullName;
 
 		public QualifiedName(string name) : this("", name, "", name) { }
 
 		public QualifiedName(string prefix, string localName, string uri, string name) {
-			e = prefix ?? "";
-			iqm = localName ?? "";
-			Q = uri ?? "";
-			d = name ?? "";
+			Prefix = prefix ?? "";
+			LocalName = localName ?? "";
+			NamespaceUri = uri ?? "";
+			FullName = name ?? "";
 		}
 	}
 
@@ -34,7 +34,7 @@ namespace CloudStorage {
 			this.prefix = prefix ?? "";
 		}
 
-		public string e() { return uri; }
+		public string Uri() { return uri; }
 		public string Prefix() { return prefix; }
 	}
 
@@ -42,10 +42,10 @@ namespace CloudStorage {
 	internal sealed class NamespaceScope {
 		private readonly List<List<NamespaceDeclaration>> scopes = new List<List<NamespaceDeclaration>>();
 
-		public NamespaceScope() { p(); }
+		public NamespaceScope() { Reset(); }
 
 		/// <summary>Back to the document scope: no prefix and the "xml" prefix only.</summary>
-		public void p() {
+		public void Reset() {
 			scopes.Clear();
 			List<NamespaceDeclaration> document = new List<NamespaceDeclaration>();
 			document.Add(new NamespaceDeclaration("", ""));
@@ -54,23 +54,23 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Opens the scope of an element.</summary>
-		public void C() { scopes.Add(null); }
+		public void Push() { scopes.Add(null); }
 
 		/// <summary>Closes the innermost scope; the document scope stays.</summary>
-		public void q() { if (scopes.Count > 1) scopes.RemoveAt(scopes.Count - 1); }
+		public void Pop() { if (scopes.Count > 1) scopes.RemoveAt(scopes.Count - 1); }
 
 		/// <summary>Declares a prefix in the innermost scope.</summary>
-		public void x(NamespaceDeclaration declaration) {
+		public void Declare(NamespaceDeclaration declaration) {
 			int last = scopes.Count - 1;
 			if (scopes[last] == null) scopes[last] = new List<NamespaceDeclaration>();
 			scopes[last].Add(declaration);
 		}
 
 		/// <summary>The declarations of the innermost scope, or null.</summary>
-		public IList<NamespaceDeclaration> J() { return scopes[scopes.Count - 1]; }
+		public IList<NamespaceDeclaration> Innermost() { return scopes[scopes.Count - 1]; }
 
 		/// <summary>The innermost declaration of a prefix, or null when it is not declared.</summary>
-		public NamespaceDeclaration I(string prefix) {
+		public NamespaceDeclaration Lookup(string prefix) {
 			prefix = prefix ?? "";
 			for (int level = scopes.Count - 1; level >= 0; level--) {
 				List<NamespaceDeclaration> scope = scopes[level];
@@ -97,18 +97,18 @@ namespace CloudStorage {
 			this.value = value ?? "";
 		}
 
-		public string g() { return localName; }
-		public string H() { return prefix; }
-		public string S() { return value; }
+		public string LocalName() { return localName; }
+		public string Prefix() { return prefix; }
+		public string Value() { return value; }
 		public string Uri() { return uri; }
-		public void C(string namespaceUri) { uri = namespaceUri ?? ""; }
+		public void SetUri(string namespaceUri) { uri = namespaceUri ?? ""; }
 	}
 
 	/// <summary>Hands out one string instance per distinct name, so names compare and store cheaply.</summary>
 	internal sealed class NameAtomizer {
 		private readonly Dictionary<string, string> names = new Dictionary<string, string>();
 
-		public string x(StringBuilder chars, int start, int end) {
+		public string Intern(StringBuilder chars, int start, int end) {
 			string name = end > start ? chars.ToString(start, end - start) : "";
 			string known;
 			if (names.TryGetValue(name, out known)) return known;
@@ -165,41 +165,41 @@ namespace CloudStorage {
 		private readonly XmlNode parent;
 		private readonly QualifiedName name;
 		private readonly List<XmlNode> children = new List<XmlNode>();
-		public readonly ObjectList2 inc;
-		public readonly ObjectList2 inb;
-		public string ind = "";
-		public readonly int ine;
-		public int B;
-		public int inf;
-		public int D;
+		public readonly ObjectList2 Attributes;
+		public readonly ObjectList2 Namespaces;
+		public string Text = "";
+		public readonly int Start;
+		public int ContentStart;
+		public int ContentEnd;
+		public int End;
 
 		public XmlNode(XmlNode parent, QualifiedName name, ObjectList2 attributes, ObjectList2 namespaces, int start, int contentStart) {
 			this.parent = parent;
 			this.name = name;
-			inc = attributes ?? new ObjectList2();
-			inb = namespaces ?? new ObjectList2();
-			ine = start;
-			B = contentStart;
+			Attributes = attributes ?? new ObjectList2();
+			Namespaces = namespaces ?? new ObjectList2();
+			Start = start;
+			ContentStart = contentStart;
 		}
 
-		public XmlNode Vd() { return parent; }
+		public XmlNode Parent() { return parent; }
 		public QualifiedName Name() { return name; }
 		/// <summary>The name as written in the document.</summary>
-		public string uz() { return name.d; }
-		public string Vs() { return ind; }
-		public void S(string text) { ind = text ?? ""; }
-		public int Vu() { return children.Count; }
+		public string FullName() { return name.FullName; }
+		public string GetText() { return Text; }
+		public void SetText(string text) { Text = text ?? ""; }
+		public int ChildCount() { return children.Count; }
 		public XmlNode Child(int index) { return children[index]; }
-		public void n(XmlNode child) { children.Add(child); }
-		public void Y(XmlNode child) { children.Remove(child); }
-		public void VO() { children.Clear(); }
+		public void AddChild(XmlNode child) { children.Add(child); }
+		public void RemoveChild(XmlNode child) { children.Remove(child); }
+		public void ClearChildren() { children.Clear(); }
 
 		/// <summary>The namespaces in scope: this element's declarations, then its ancestors' not redeclared.</summary>
-		public ObjectList2 VV() {
+		public ObjectList2 NamespacesInScope() {
 			ObjectList2 result = new ObjectList2();
 			HashSet<string> seen = new HashSet<string>();
 			for (XmlNode node = this; node != null; node = node.parent) {
-				foreach (object item in node.inb) {
+				foreach (object item in node.Namespaces) {
 					NamespaceDeclaration declaration = item as NamespaceDeclaration;
 					if (declaration != null && seen.Add(declaration.Prefix())) result.Add(declaration);
 				}
@@ -208,16 +208,16 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The absolute path of this element; an index is added where siblings share its name.</summary>
-		public string VA() {
-			if (parent == null) return "/" + name.d;
+		public string GetPath() {
+			if (parent == null) return "/" + name.FullName;
 			int position = 0, count = 0;
 			foreach (XmlNode sibling in parent.children) {
-				if (sibling.name.d.Equals(name.d)) {
+				if (sibling.name.FullName.Equals(name.FullName)) {
 					count++;
 					if (sibling == this) position = count;
 				}
 			}
-			return parent.VA() + "/" + name.d + (count > 1 ? "[" + position + "]" : "");
+			return parent.GetPath() + "/" + name.FullName + (count > 1 ? "[" + position + "]" : "");
 		}
 
 		/// <summary>
@@ -225,7 +225,7 @@ namespace CloudStorage {
 		/// "." and "..". On an absolute path this element is the document root and the first step names it.
 		/// Returns null when a step finds nothing.
 		/// </summary>
-		public XmlNode e(PathSteps steps, bool absolute) {
+		public XmlNode Follow(PathSteps steps, bool absolute) {
 			XmlNode node = this;
 			bool first = absolute;
 			while (steps.HasNext() && node != null) {
@@ -255,7 +255,7 @@ namespace CloudStorage {
 		}
 
 		private bool Matches(string stepName) {
-			return stepName.Length == 0 || stepName.Equals("*") || stepName.Equals(name.d) || stepName.Equals(name.iqm);
+			return stepName.Length == 0 || stepName.Equals("*") || stepName.Equals(name.FullName) || stepName.Equals(name.LocalName);
 		}
 
 		private static XmlNode Pick(List<XmlNode> candidates, string predicate) {
@@ -271,7 +271,7 @@ namespace CloudStorage {
 	/// <summary>Feeds a document from a file or a stream into a parser as a whole: reset, parse, end.</summary>
 	internal sealed class ResourceLoader {
 		/// <summary>Parses the file at path.</summary>
-		public async Task J(XmlTextParser parser, string path) {
+		public async Task LoadFileAsync(XmlTextParser parser, string path) {
 			IAuthMethod stream;
 			try {
 				stream = new FileUploadStream(path);
@@ -279,11 +279,11 @@ namespace CloudStorage {
 			catch (IOException ex) {
 				throw new ApiException(ex, 303, "Could not parse XML file: " + ApiException.ErrorMessage(ex));
 			}
-			await U(parser, stream, true);
+			await LoadStreamAsync(parser, stream, true);
 		}
 
 		/// <summary>Parses the stream's document, building the DOM; closes the stream when close is set.</summary>
-		public async Task U(XmlTextParser parser, IAuthMethod stream, bool close) {
+		public async Task LoadStreamAsync(XmlTextParser parser, IAuthMethod stream, bool close) {
 			try {
 				parser.Reset();
 				parser.SetBuildDom(true);
@@ -305,7 +305,7 @@ namespace CloudStorage {
 		private static readonly Regex AttList = new Regex("<!ATTLIST\\s+([^\\s>]+)([^>]*)>", RegexOptions.CultureInvariant);
 		private static readonly Regex AttDef = new Regex("([^\\s]+)\\s+(\\([^)]*\\)|[A-Z]+)\\s+(?:#FIXED\\s+)?(\"[^\"]*\"|'[^']*'|#REQUIRED|#IMPLIED)", RegexOptions.CultureInvariant);
 
-		public async Task v(XmlTextParser parser, string path) {
+		public async Task ApplyDtdAsync(XmlTextParser parser, string path) {
 			string text;
 			try {
 				text = File.ReadAllText(path);
@@ -329,16 +329,16 @@ namespace CloudStorage {
 		private static void Apply(XmlNode node, Dictionary<string, List<string[]>> defaults) {
 			if (node == null) return;
 			List<string[]> entries;
-			if (defaults.TryGetValue(node.uz(), out entries)) {
+			if (defaults.TryGetValue(node.FullName(), out entries)) {
 				foreach (string[] entry in entries) {
 					bool present = false;
-					foreach (object item in node.inc) {
-						if (((XmlAttribute)item).g().Equals(entry[0])) present = true;
+					foreach (object item in node.Attributes) {
+						if (((XmlAttribute)item).LocalName().Equals(entry[0])) present = true;
 					}
-					if (!present) node.inc.Add(new XmlAttribute(entry[0], "", "", entry[1]));
+					if (!present) node.Attributes.Add(new XmlAttribute(entry[0], "", "", entry[1]));
 				}
 			}
-			for (int index = 0; index < node.Vu(); index++) Apply(node.Child(index), defaults);
+			for (int index = 0; index < node.ChildCount(); index++) Apply(node.Child(index), defaults);
 		}
 	}
 }

@@ -296,11 +296,11 @@ namespace CloudStorage {
         int depth = nameStack.Count;
         if (depth > 0) {
           foreach (QualifiedName name in nameStack) {
-            if (name.e.Equals(prefix) && name.Q.Equals("")) name.Q = uri;
+            if (name.Prefix.Equals(prefix) && name.NamespaceUri.Equals("")) name.NamespaceUri = uri;
           }
         }
         else {
-          namespaceScope.x(declaration);
+          namespaceScope.Declare(declaration);
         }
       }
     }
@@ -379,7 +379,7 @@ namespace CloudStorage {
       entityStart = 0;
       entityEnd = 0;
       ElementStack.Clear();
-      namespaceScope.p();
+      namespaceScope.Reset();
       Root = null;
       Current = null;
       Attributes.Clear();
@@ -392,8 +392,8 @@ namespace CloudStorage {
     internal string GetAttribute(string name) {
       for (int index = 0; index < Attributes.Count; index++) {
         XmlAttribute attribute = (XmlAttribute)Attributes[index];
-        if (attribute.g().Equals(name)) {
-          return attribute.S();
+        if (attribute.LocalName().Equals(name)) {
+          return attribute.Value();
         }
       }
       if (errorOnEmptyAttr) throw new ApiException(107, "Attribute does not exist.");
@@ -407,15 +407,15 @@ namespace CloudStorage {
     public void RemoveNode(bool removeSelf) {
       if (!buildDom || Current == null) throw new ApiException(210, "BuildDOM must have been enabled when parsing the file");
       if (removeSelf) {
-        if (Current.Vd() == null) Current = null;
+        if (Current.Parent() == null) Current = null;
         else {
-          XmlNode parent = Current.Vd();
-          parent.Y(Current);
+          XmlNode parent = Current.Parent();
+          parent.RemoveChild(Current);
           Current = parent;
         }
       }
       else {
-        Current.VO();
+        Current.ClearChildren();
       }
       cachedXPathNode = null;
       cachedXPath = "";
@@ -588,11 +588,11 @@ namespace CloudStorage {
     }
     public async Task LoadResourceAsync(string path) {
       ResourceLoader loader = new ResourceLoader();
-      await loader.J(this, path);
+      await loader.LoadFileAsync(this, path);
     }
     public async Task LoadResourceStreamAsync(IAuthMethod stream) {
       ResourceLoader loader = new ResourceLoader();
-      await loader.U(this, stream, false);
+      await loader.LoadStreamAsync(this, stream, false);
     }
     /// <summary>
     /// Returns false instead of throwing when there is no DOM or the path is empty.
@@ -611,7 +611,7 @@ namespace CloudStorage {
         throw new ApiException(210, "BuildDOM must have been enabled when parsing the file");
       }
       DtdLoader loader = new DtdLoader();
-      await loader.v(this, path);
+      await loader.ApplyDtdAsync(this, path);
     }
     public void SetCacheContent(bool value) {
       cacheContent = value;
@@ -627,7 +627,7 @@ namespace CloudStorage {
     }
     public ObjectList2 GetNamespaces() {
       if (Current == null) return new ObjectList2();
-      else return Current.VV();
+      else return Current.NamespacesInScope();
     }
     public string GetExtraNameChars() {
       return (extraNameChars == null) ? "" : extraNameChars;
@@ -821,13 +821,13 @@ namespace CloudStorage {
       if (Current == null || !cacheContent) {
         return "";
       }
-      else return GetRange(Current.ine, Current.D);
+      else return GetRange(Current.Start, Current.End);
     }
     public string GetContentXml() {
       if (Current == null || !cacheContent) {
         return "";
       }
-      else return GetRange(Current.B, Current.inf);
+      else return GetRange(Current.ContentStart, Current.ContentEnd);
     }
     public string GetRange(int start, int end) {
       return Chars.ToString(start, end - start);
@@ -836,26 +836,26 @@ namespace CloudStorage {
       if (Current == null) {
         return "";
       }
-      else return Current.uz();
+      else return Current.FullName();
     }
 
     public string GetParentName() {
-      if (Current == null || Current.Vd() == null) {
+      if (Current == null || Current.Parent() == null) {
         return "";
       }
-      else return Current.Vd().uz();
+      else return Current.Parent().FullName();
     }
     public int GetChildCount() {
       if (Current == null) {
         return 0;
       }
-      else return Current.Vu();
+      else return Current.ChildCount();
     }
     public string GetCurrentText() {
       if (Current == null) {
         return "";
       }
-      else return Current.ind.ToString();
+      else return Current.Text.ToString();
     }
     public string GetCurrentXPath() {
       return currentXPath;
@@ -896,7 +896,7 @@ namespace CloudStorage {
         }
         PathSteps steps = new PathSteps(xpath, "/");
         if (steps.HasNext() && node != null) {
-          node = node.e(steps, absolute);
+          node = node.Follow(steps, absolute);
         }
         cachedXPathNode = node;
         return node;
@@ -924,10 +924,10 @@ namespace CloudStorage {
         XmlNode node = FindNode(xpath);
         if (node != null) {
           Current = node;
-          Attributes = Current.inc;
-          Namespaces = Current.inb;
+          Attributes = Current.Attributes;
+          Namespaces = Current.Namespaces;
           if (resolveXPathOnSet) {
-            xpath = node.VA();
+            xpath = node.GetPath();
           }
           currentXPath = xpath;
         }
@@ -951,7 +951,7 @@ namespace CloudStorage {
       if (text.Length > 0) {
         OnText(text);
         if (buildDom && Current != null)
-          Current.ind += text;
+          Current.Text += text;
 
         rawStart = rawEnd;
         textStart = textEnd;
@@ -971,7 +971,7 @@ namespace CloudStorage {
             text = GetText();
             OnText(text);
             if (buildDom && Current != null)
-              Current.ind += text;
+              Current.Text += text;
             break;
           case 1:
             OnIgnorableWhitespace(GetText());
@@ -987,7 +987,7 @@ namespace CloudStorage {
               text = Chars.ToString(textStart, cut - textStart);
               OnText(text);
               if (buildDom && Current != null) {
-                Current.ind += text;
+                Current.Text += text;
               }
             }
             if (cut < textEnd) OnIgnorableWhitespace(Chars.ToString(cut, textEnd - cut));
@@ -1002,7 +1002,7 @@ namespace CloudStorage {
               OnText(text);
               rawStart = rawEnd;
               if (buildDom && Current != null) {
-                Current.ind += text;
+                Current.Text += text;
               }
             }
             // Mode 3 returns early on purpose. Only the emitted part is consumed, and textStart
@@ -1080,16 +1080,16 @@ namespace CloudStorage {
     /// balance checking.
     /// </summary>
     private void StartElementName() {
-      elementName = nameAtomizer.x(Chars, tokenStart, tokenEnd);
+      elementName = nameAtomizer.Intern(Chars, tokenStart, tokenEnd);
       tokenStart = position;
       attributeName = "";
       if (strict) {
-        namespaceScope.C();
+        namespaceScope.Push();
         ElementStack.Push(elementName);
       }
     }
     private void EndAttributeName() {
-      attributeName = nameAtomizer.x(Chars, tokenStart, tokenEnd);
+      attributeName = nameAtomizer.Intern(Chars, tokenStart, tokenEnd);
       tokenStart = position;
     }
     /// <summary>
@@ -1107,11 +1107,11 @@ namespace CloudStorage {
         if (collectNamespaces) {
           Namespaces.Add(declaration);
         }
-        namespaceScope.x(declaration);
+        namespaceScope.Declare(declaration);
         for (int index = 0; index < Attributes.Count; index++) {
           XmlAttribute attribute = (XmlAttribute)Attributes[index];
-          if (attribute != null && prefix.Equals(attribute.H())) {
-            attribute.C(uri);
+          if (attribute != null && prefix.Equals(attribute.Prefix())) {
+            attribute.SetUri(uri);
           }
         }
         OnNamespace(prefix, uri);
@@ -1130,7 +1130,7 @@ namespace CloudStorage {
           catch (ApiException) {
             qualified = new QualifiedName(attributeName);
           }
-          AddAttribute(qualified.iqm, qualified.Q, qualified.e, GetAttributeValue());
+          AddAttribute(qualified.LocalName, qualified.NamespaceUri, qualified.Prefix, GetAttributeValue());
         }
       }
       attributeName = "";
@@ -1161,13 +1161,13 @@ namespace CloudStorage {
         else {
           qualified = new QualifiedName(KeepPrefixes ? elementName : StripPrefix(elementName));
         }
-        OnStartElement(qualified.Q, qualified.iqm, elementName, selfClosing);
+        OnStartElement(qualified.NamespaceUri, qualified.LocalName, elementName, selfClosing);
         if (buildDom) {
           // A new node takes the current attribute and namespace lists and its start and end
           // offsets in Chars. The first node created becomes Root.
           Current = new XmlNode(Current, qualified, Attributes, Namespaces, elementStart, position);
-          if (Current.Vd() == null) Root = Current;
-          else Current.Vd().n(Current);
+          if (Current.Parent() == null) Root = Current;
+          else Current.Parent().AddChild(Current);
           // A lookup that failed earlier may succeed now that a node has been added, so the cached
           // path is dropped.
           if (cachedXPathNode == null && cachedXPath != null && cachedXPath.Length > 0) cachedXPath = "";
@@ -1185,7 +1185,7 @@ namespace CloudStorage {
     /// </summary>
     private void EndElement(bool selfClosing) {
       FlushText(0);
-      string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
+      string name = selfClosing ? elementName : nameAtomizer.Intern(Chars, tokenStart, tokenEnd);
       if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
@@ -1199,43 +1199,43 @@ namespace CloudStorage {
         }
         XmlNode parent;
         if (buildDom && Current != null) {
-          Current.D = position;
+          Current.End = position;
           if (selfClosing) {
-            Current.inf = Current.B;
+            Current.ContentEnd = Current.ContentStart;
           }
           else {
             // The content of a non-empty element ends where its end tag begins (elementStart). For
             // a self-closing element, the content is empty.
-            Current.inf = elementStart;
+            Current.ContentEnd = elementStart;
           }
           // With preserveWhitespace, an element whose content is only whitespace gets that
           // whitespace stored as its text, since it was reported as ignorable and never added.
-          if (preserveWhitespace && Current.Vs().Length == 0) {
-            if (Current.inf > Current.B) {
+          if (preserveWhitespace && Current.GetText().Length == 0) {
+            if (Current.ContentEnd > Current.ContentStart) {
               bool allWhitespace = true;
-              for (int index = Current.B; allWhitespace && index < Current.inf; index++) {
+              for (int index = Current.ContentStart; allWhitespace && index < Current.ContentEnd; index++) {
                 if ((charClasses[Chars[index]] & 1) == 0) allWhitespace = false;
               }
-              string content = GetRange(Current.B, Current.inf);
-              if (allWhitespace) Current.S(content);
+              string content = GetRange(Current.ContentStart, Current.ContentEnd);
+              if (allWhitespace) Current.SetText(content);
             }
           }
         }
-        parent = Current == null ? null : Current.Vd();
-        OnEndElement(qualified.Q, qualified.iqm, name, selfClosing);
+        parent = Current == null ? null : Current.Parent();
+        OnEndElement(qualified.NamespaceUri, qualified.LocalName, name, selfClosing);
         if (buildDom && parent != null) Current = parent;
         if (strict) {
           if (ElementStack.IsEmpty() || !name.Equals(ElementStack.Peek())) {
             throw new ApiException(201, "Unbalanced element tag: " + name);
           }
           ElementStack.RemoveAt(ElementStack.Count - 1);
-          IList<NamespaceDeclaration> declarations = namespaceScope.J();
+          IList<NamespaceDeclaration> declarations = namespaceScope.Innermost();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {
               OnEndPrefixMapping(declarations[index].Prefix());
             }
           }
-          namespaceScope.q();
+          namespaceScope.Pop();
         }
       }
       else {
@@ -1246,7 +1246,7 @@ namespace CloudStorage {
     }
     private async Task EndElementAsync(bool selfClosing) {
       FlushText(0);
-      string name = selfClosing ? elementName : nameAtomizer.x(Chars, tokenStart, tokenEnd);
+      string name = selfClosing ? elementName : nameAtomizer.Intern(Chars, tokenStart, tokenEnd);
       if (inScript && StringUtil2.EqualsIgnoreCase(name, "SCRIPT")) {
         inScript = false;
       }
@@ -1259,39 +1259,39 @@ namespace CloudStorage {
           qualified = new QualifiedName(KeepPrefixes ? name : StripPrefix(name));
         }
         if (buildDom && Current != null) {
-          Current.D = position;
+          Current.End = position;
           if (selfClosing) {
-            Current.inf = Current.B;
+            Current.ContentEnd = Current.ContentStart;
           }
           else {
-            Current.inf = elementStart;
+            Current.ContentEnd = elementStart;
           }
-          if (preserveWhitespace && Current.Vs().Length == 0) {
-            if (Current.inf > Current.B) {
+          if (preserveWhitespace && Current.GetText().Length == 0) {
+            if (Current.ContentEnd > Current.ContentStart) {
               bool allWhitespace = true;
-              for (int index = Current.B; allWhitespace && index < Current.inf; index++) {
+              for (int index = Current.ContentStart; allWhitespace && index < Current.ContentEnd; index++) {
                 if ((charClasses[Chars[index]] & 1) == 0) allWhitespace = false;
               }
-              string content = GetRange(Current.B, Current.inf);
-              if (allWhitespace) Current.S(content);
+              string content = GetRange(Current.ContentStart, Current.ContentEnd);
+              if (allWhitespace) Current.SetText(content);
             }
           }
         }
-        XmlNode parent = Current == null ? null : Current.Vd();
-        await OnEndElementAsync(qualified.Q, qualified.iqm, name, selfClosing);
+        XmlNode parent = Current == null ? null : Current.Parent();
+        await OnEndElementAsync(qualified.NamespaceUri, qualified.LocalName, name, selfClosing);
         if (buildDom && parent != null) Current = parent;
         if (strict) {
           if (ElementStack.IsEmpty() || !name.Equals(ElementStack.Peek())) {
             throw new ApiException(201, "Unbalanced element tag: " + name);
           }
           ElementStack.RemoveAt(ElementStack.Count - 1);
-          IList<NamespaceDeclaration> declarations = namespaceScope.J();
+          IList<NamespaceDeclaration> declarations = namespaceScope.Innermost();
           if (declarations != null) {
             for (int index = 0; index < declarations.Count; index++) {
               OnEndPrefixMapping(declarations[index].Prefix());
             }
           }
-          namespaceScope.q();
+          namespaceScope.Pop();
         }
       }
       else {
@@ -1358,7 +1358,7 @@ namespace CloudStorage {
       if (textEnd > textStart) content = GetText();
       OnSection(name.Trim(), content);
       if (buildDom && name.Equals("CDATA") && Current != null) {
-        Current.ind += content;
+        Current.Text += content;
       }
       rawStart = rawEnd;
       textStart = position;
@@ -1382,7 +1382,7 @@ namespace CloudStorage {
         catch (Exception) {
           throw new ApiException(201, "Unbalanced element tag: " + name);
         }
-        if (qualified.d.Equals(name)) {
+        if (qualified.FullName.Equals(name)) {
           nameStack.Pop();
         }
         else {
@@ -1412,7 +1412,7 @@ namespace CloudStorage {
     /// error is reported to the handler and the namespace is empty.
     /// </summary>
     private string ResolveElementNamespace(string prefix) {
-      NamespaceDeclaration declaration = namespaceScope.I(prefix);
+      NamespaceDeclaration declaration = namespaceScope.Lookup(prefix);
       if (declaration == null) {
         string message = "Unknown element prefix (can't find namespace).";
         if (!GetIgnoreBadElementPrefixes()) {
@@ -1421,14 +1421,14 @@ namespace CloudStorage {
         FireError(202, message);
         return "";
       }
-      else return declaration.e();
+      else return declaration.Uri();
     }
     private string ResolveAttributeNamespace(string prefix) {
       if (prefix == null || prefix.Length == 0) {
         return "";
       }
       else {
-        NamespaceDeclaration declaration = namespaceScope.I(prefix);
+        NamespaceDeclaration declaration = namespaceScope.Lookup(prefix);
         if (declaration == null) {
           string message = "Unknown attribute prefix (can't find namespace).";
           if (!GetIgnoreBadAttributePrefixes()) {
@@ -1437,7 +1437,7 @@ namespace CloudStorage {
           FireError(203, message);
           return "";
         }
-        else return declaration.e();
+        else return declaration.Uri();
       }
     }
 
@@ -1483,8 +1483,8 @@ namespace CloudStorage {
         entityEnd = entityEnd < rawStart ? 0 : entityEnd - rawStart;
         // The start offset of an open node is rebased only while its content end is still unset
         // (0). Only that case is later read back for whitespace-only content.
-        if (preserveWhitespace && buildDom && Current != null && Current.inf == 0 && Current.B >= rawStart) {
-          Current.B -= rawStart;
+        if (preserveWhitespace && buildDom && Current != null && Current.ContentEnd == 0 && Current.ContentStart >= rawStart) {
+          Current.ContentStart -= rawStart;
         }
         rawStart = 0;
       }
