@@ -337,10 +337,10 @@ internal sealed class MarkupReader : StringUtil {
         IEnumerator names = nameStack.GetEnumerator();
         while (names.MoveNext()) {
           QualifiedName2 name = (QualifiedName2)names.Current;
-          if (name.N.Equals(prefix) && name.b.Equals("")) name.b = uri;
+          if (name.Prefix.Equals(prefix) && name.NamespaceUri.Equals("")) name.NamespaceUri = uri;
         }
       } else {
-        namespaceScope.g(binding);
+        namespaceScope.Declare(binding);
       }
     }
   }
@@ -426,7 +426,7 @@ internal sealed class MarkupReader : StringUtil {
     entityEnd = 0;
 
     elementStack.Clear(); // this is xmllist of the form prefix:tag
-    namespaceScope.r();
+    namespaceScope.Reset();
     documentRoot = null;
     this.currentNode = null;
 
@@ -444,8 +444,8 @@ internal sealed class MarkupReader : StringUtil {
   internal String GetAttributeValue(string name) {
     for (int index = 0; index < attributes.Count; index++) {
       AttributeEntry entry = (AttributeEntry)attributes[index];
-      if (entry.J().Equals(name)) {
-        return entry.q();
+      if (entry.Name().Equals(name)) {
+        return entry.Value();
       }
     }
     // A missing attribute returns "" unless ErrorOnEmptyAttr is set, in which case it throws code
@@ -499,7 +499,7 @@ internal sealed class MarkupReader : StringUtil {
 
   public ObjectList GetCurrentAttributes() {
     if (this.currentNode == null) return new ObjectList();
-    return this.currentNode.e();
+    return this.currentNode.GetAttributes();
   }
   
   public string GetNameStartChars() {
@@ -644,14 +644,14 @@ internal sealed class MarkupReader : StringUtil {
     if (this.currentNode == null || this.cacheContent == false) {
       return "";
     }
-    return GetTextSpan(this.currentNode.pxg, this.currentNode.pxh);
+    return GetTextSpan(this.currentNode.Start, this.currentNode.End);
   }
 
   public string GetXContents() {
     if (this.currentNode == null || this.cacheContent == false) {
       return "";
     }
-    return GetTextSpan(this.currentNode.Q, this.currentNode.pxi);
+    return GetTextSpan(this.currentNode.ContentStart, this.currentNode.ContentEnd);
   }
   public string GetTextSpan(int start, int end) {
     return buffer.ToString(start, end-start);
@@ -660,26 +660,26 @@ internal sealed class MarkupReader : StringUtil {
     if (this.currentNode == null) {
       return "";
     }
-    return this.currentNode.v();
+    return this.currentNode.FullName();
   }
   public string GetParentValue() {
-    if (this.currentNode == null || this.currentNode.p()==null) {
+    if (this.currentNode == null || this.currentNode.Parent()==null) {
       return "";
     }
-    return this.currentNode.p().v();
+    return this.currentNode.Parent().FullName();
   }
   public int GetNodeIndex() {
     if (this.currentNode == null) {
       return 0;
     }
-    return this.currentNode.K();
+    return this.currentNode.ChildCount();
   }
   
   public string GetAccumulatedText() {
     if (this.currentNode == null) {
       return "";
     }
-    return this.currentNode.pxf.ToString();
+    return this.currentNode.Text.ToString();
   }
   
   public string GetCurrentAttributeValue() {
@@ -723,7 +723,7 @@ internal sealed class MarkupReader : StringUtil {
 
     // With no current node, relative paths also start at the document root.
     StringSplitter steps = new StringSplitter(xpath, "/");
-    if (steps.I() && node != null) node = node.J(steps, absolute);
+    if (steps.HasNext() && node != null) node = node.Follow(steps, absolute);
     cachedXPathNode = node;
     return node;
   }
@@ -752,9 +752,9 @@ internal sealed class MarkupReader : StringUtil {
       ParseNode node = this.SelectNodeByXPath(xpath);
       if (node != null) {
         this.currentNode = node;
-        attributes = this.currentNode.j;
-        namespaceDecls = this.currentNode.x;
-        if (resolveXPathOnSet) xpath = node.r();
+        attributes = this.currentNode.Attributes;
+        namespaceDecls = this.currentNode.Namespaces;
+        if (resolveXPathOnSet) xpath = node.GetPath();
         currentXPath = xpath;
       }
       return node != null;
@@ -777,7 +777,7 @@ internal sealed class MarkupReader : StringUtil {
     if (!(text.Length > 0)) return;
     OnText(text);
     if (buildTree && this.currentNode != null) {
-      this.currentNode.pxf += text;
+      this.currentNode.Text += text;
     }
     discardPosition = eventEnd;
     textStart = textEnd;
@@ -803,7 +803,7 @@ internal sealed class MarkupReader : StringUtil {
         text = GetValueText();
         OnText(text);
         if (buildTree && this.currentNode != null) {
-          this.currentNode.pxf += text;
+          this.currentNode.Text += text;
         }
         break;
       case 1:
@@ -824,7 +824,7 @@ internal sealed class MarkupReader : StringUtil {
           text = buffer.ToString(textStart, trimmedEnd - textStart);
           OnText(text);
           if (buildTree && this.currentNode != null) {
-            this.currentNode.pxf += text;
+            this.currentNode.Text += text;
           }
         }
         // The trailing whitespace goes to the raw text callback
@@ -843,7 +843,7 @@ internal sealed class MarkupReader : StringUtil {
           OnText(text);
           discardPosition = eventEnd; //Need to mark this content as important so it doesn't get thrown away
           if (buildTree && this.currentNode != null) {
-            this.currentNode.pxf += text;
+            this.currentNode.Text += text;
           }
         }
         // Leaves the trimmed whitespace pending so it joins the next text rather than being lost.
@@ -910,18 +910,18 @@ internal sealed class MarkupReader : StringUtil {
   }
 
   private void ReadElementName() {
-    elementName = nameAtomizer.J(buffer, tokenStart, tokenEnd);
+    elementName = nameAtomizer.Intern(buffer, tokenStart, tokenEnd);
     tokenStart = position;
 
     attributeName = "";
 
     if (strictMode) {
-      this.namespaceScope.p();
+      this.namespaceScope.Push();
       elementStack.Push(elementName);
     }
   }
   private void ReadAttributeName() {
-    attributeName = nameAtomizer.J(buffer, tokenStart, tokenEnd);
+    attributeName = nameAtomizer.Intern(buffer, tokenStart, tokenEnd);
     tokenStart = position;
   }
 
@@ -941,12 +941,12 @@ internal sealed class MarkupReader : StringUtil {
         namespaceDecls.Add(binding);
       }
 
-      namespaceScope.g(binding);
+      namespaceScope.Declare(binding);
 
       for (int index = 0; index < attributes.Count; index++) {
         AttributeEntry entry = (AttributeEntry)attributes[index];
-        if (entry != null && prefix.Equals(entry.C())) {
-          entry.U(uri);
+        if (entry != null && prefix.Equals(entry.Prefix())) {
+          entry.SetNamespaceUri(uri);
         }
       }
 
@@ -961,7 +961,7 @@ internal sealed class MarkupReader : StringUtil {
         } catch (ServiceException) {
           name = new QualifiedName2(attributeName);
         }
-        AddAttribute(name.pyz, name.b, name.N, this.GetCurrentText());
+        AddAttribute(name.LocalName, name.NamespaceUri, name.Prefix, this.GetCurrentText());
       }
     }
 
@@ -992,13 +992,13 @@ internal sealed class MarkupReader : StringUtil {
         name = new QualifiedName2((keepPrefixes?elementName:this.StripPrefix(elementName)));
       }
 
-      this.OnStartElement(name.b, name.pyz, elementName, isEmpty);
+      this.OnStartElement(name.NamespaceUri, name.LocalName, elementName, isEmpty);
 
       if (buildTree) {
         // The node keeps references to this tag's attribute and namespace lists and its start
         // span. Each tag therefore needs fresh lists.
         this.currentNode = new ParseNode(this.currentNode, name, attributes, namespaceDecls, elementStart, position);
-        if (this.currentNode.p() == null) documentRoot = this.currentNode; else this.currentNode.p().e(this.currentNode);
+        if (this.currentNode.Parent() == null) documentRoot = this.currentNode; else this.currentNode.Parent().AddChild(this.currentNode);
         // A failed cached lookup is discarded once new nodes exist, so the path is evaluated
         // again.
         if (cachedXPathNode==null && cachedXPath!=null && cachedXPath.Length > 0) cachedXPath = "";
@@ -1015,7 +1015,7 @@ internal sealed class MarkupReader : StringUtil {
     // Text before the end tag is reported before the end event.
     this.FlushText(0);
 
-    String tagName = (isEmpty) ? elementName : nameAtomizer.J(buffer, tokenStart, tokenEnd);
+    String tagName = (isEmpty) ? elementName : nameAtomizer.Intern(buffer, tokenStart, tokenEnd);
 
     if (inScript && ByteArrayHelper.AreEqual(tagName, "SCRIPT")) {
       inScript = false;
@@ -1031,29 +1031,29 @@ internal sealed class MarkupReader : StringUtil {
       ParseNode parent;
 
       if (buildTree && this.currentNode != null) {
-        this.currentNode.pxh = position;
+        this.currentNode.End = position;
         if (isEmpty) {
           // For an empty element the inner range is zero length.
-          this.currentNode.pxi = this.currentNode.Q;
+          this.currentNode.ContentEnd = this.currentNode.ContentStart;
         } else {
-          this.currentNode.pxi = elementStart;
+          this.currentNode.ContentEnd = elementStart;
         }
         // With preserveWhitespace, a node with no text whose content is all whitespace gets that
         // whitespace as its value.
-        if (preserveWhitespace && this.currentNode.H().Length == 0) {
-          if (this.currentNode.pxi > this.currentNode.Q) {
+        if (preserveWhitespace && this.currentNode.GetText().Length == 0) {
+          if (this.currentNode.ContentEnd > this.currentNode.ContentStart) {
             bool allSpace = true;
             string content;
-            for (int index = this.currentNode.Q; allSpace && index < this.currentNode.pxi; index++) {
+            for (int index = this.currentNode.ContentStart; allSpace && index < this.currentNode.ContentEnd; index++) {
               if ((activeFlags[buffer[index]] & SpaceFlag) == 0) allSpace = false;
             }
-            content = GetTextSpan(this.currentNode.Q, this.currentNode.pxi);
-            if (allSpace) this.currentNode.S(content);
+            content = GetTextSpan(this.currentNode.ContentStart, this.currentNode.ContentEnd);
+            if (allSpace) this.currentNode.SetText(content);
           }
         }
       }
-      parent = (this.currentNode == null) ? null : this.currentNode.p();
-      this.OnEndElement(qname.b, qname.pyz, tagName, isEmpty);
+      parent = (this.currentNode == null) ? null : this.currentNode.Parent();
+      this.OnEndElement(qname.NamespaceUri, qname.LocalName, tagName, isEmpty);
 
       // The current node moves up only when it has a parent, so after the root closes the root
       // stays current.
@@ -1067,15 +1067,15 @@ internal sealed class MarkupReader : StringUtil {
         }
         elementStack.RemoveItemAt(elementStack.Count - 1);
         // Each binding of the closing scope is reported as ended before the scope is popped.
-        IList<NamespaceBinding> scopeBindings = namespaceScope.v();
+        IList<NamespaceBinding> scopeBindings = namespaceScope.Innermost();
         if (scopeBindings != null) {
           NamespaceBinding binding = null;
           for (int index = 0; index < scopeBindings.Count; index++) {
             binding = scopeBindings[index];
-            OnNamespaceEnd(binding.J());
+            OnNamespaceEnd(binding.Uri());
           }
         }
-        namespaceScope.K();
+        namespaceScope.Pop();
       }
     } else {
       this.OnEndElement("", (keepPrefixes?tagName:this.StripPrefix(tagName)), tagName, isEmpty);
@@ -1102,11 +1102,11 @@ internal sealed class MarkupReader : StringUtil {
     int space = text.IndexOf(" ", System.StringComparison.Ordinal);
     if (space > -1) {
       string declaration = ByteArrayHelper.SubstringFrom(text, space + 1);
-      PatternMatch match = declarationAttributePattern.v(declaration);
-      if (match.x()) {
+      PatternMatch match = declarationAttributePattern.Match(declaration);
+      if (match.Success()) {
         do {
-          string name = match.C(1);
-          string value = match.C(3);
+          string name = match.Group(1);
+          string value = match.Group(3);
           if (ByteArrayHelper.AreEqual(name, "encoding")) {
             this.encoding = value;
           }
@@ -1115,7 +1115,7 @@ internal sealed class MarkupReader : StringUtil {
           } else {
             attributes.Add(new AttributeEntry(name, "", "", value));
           }
-        } while (match.I());
+        } while (match.NextMatch());
       }
     }
 
@@ -1143,7 +1143,7 @@ internal sealed class MarkupReader : StringUtil {
     OnProcessingInstruction(name.Trim(), content);
     if (buildTree && this.currentNode != null) {
       if (name.Equals("CDATA")) {
-        this.currentNode.pxf += content;
+        this.currentNode.Text += content;
       }
     }
     discardPosition = eventEnd;
@@ -1167,7 +1167,7 @@ internal sealed class MarkupReader : StringUtil {
         // Peek throws on an empty stack. That case is reported as an unbalanced tag.
         throw (new ServiceException(201, "Unbalanced element tag: " + name));
       }
-      if (qname.d.Equals(name)) {
+      if (qname.FullName.Equals(name)) {
         nameStack.Pop();
       } else {
         qname = CreateQualifiedName(name);
@@ -1196,7 +1196,7 @@ internal sealed class MarkupReader : StringUtil {
   /// error event fires and the namespace is "".
   /// </summary>
   private string LookupElementNamespace(String prefix) {
-    NamespaceBinding binding = namespaceScope.v(prefix);
+    NamespaceBinding binding = namespaceScope.Lookup(prefix);
     if (binding==null) {
       string message = "Unknown element prefix (can't find namespace).";
       if (!this.GetIgnoreBadElementPrefixes()) {
@@ -1205,7 +1205,7 @@ internal sealed class MarkupReader : StringUtil {
       FireError(202, message);
       return "";
     }
-    return binding.J();
+    return binding.Uri();
   }
 
   /// <summary>
@@ -1216,7 +1216,7 @@ internal sealed class MarkupReader : StringUtil {
     if (prefix == null || prefix.Length == 0) {
       return "";
     }
-    NamespaceBinding binding = namespaceScope.v(prefix);
+    NamespaceBinding binding = namespaceScope.Lookup(prefix);
     if (binding==null) {
       string message = "Unknown attribute prefix (can't find namespace).";
       if (!this.GetIgnoreBadAttributePrefixes()) {
@@ -1225,7 +1225,7 @@ internal sealed class MarkupReader : StringUtil {
       FireError(203, message);
       return "";
     }
-    return binding.J();
+    return binding.Uri();
   }
 
   private string StripPrefix(string name) {
@@ -1268,8 +1268,8 @@ internal sealed class MarkupReader : StringUtil {
 
       // Only a node whose inner end (pxi) is still 0 is adjusted, because its start index Q is
       // used later in EndElement to re-read whitespace content.
-      if (preserveWhitespace && buildTree && this.currentNode != null && this.currentNode.pxi==0 && (!(this.currentNode.Q < discardPosition))) {
-        this.currentNode.Q -= discardPosition;
+      if (preserveWhitespace && buildTree && this.currentNode != null && this.currentNode.ContentEnd==0 && (!(this.currentNode.ContentStart < discardPosition))) {
+        this.currentNode.ContentStart -= discardPosition;
       }
       discardPosition = 0;
     }
@@ -1997,25 +1997,25 @@ internal sealed class MarkupReader : StringUtil {
   /** Event dispatcher... */
   public void OnText(string text) {
     if (eventSink != null) {
-      eventSink.ww(text);
+      eventSink.OnText(text);
     }
   }
 
   public void OnNamespaceDecl(String prefix, String uri) {
     if (eventSink != null) {
-      eventSink.yO(prefix, uri);
+      eventSink.OnNamespaceDecl(prefix, uri);
     }
   }
 
   public void OnNamespaceEnd(String prefix) {
     if (eventSink != null) {
-      eventSink.wP(prefix);
+      eventSink.OnNamespaceEnd(prefix);
     }
   }
 
   public void OnRawText(string text) {
     if (eventSink != null) {
-      eventSink.wB(text);
+      eventSink.OnRawText(text);
     }
   }
 
@@ -2026,7 +2026,7 @@ internal sealed class MarkupReader : StringUtil {
   public void ResolveEntity(String name, CharBuffer value) {
     if (eventSink != null) {
       String[] result = {value.GetText()};
-      eventSink.yu(name, result);
+      eventSink.ResolveEntity(name, result);
       value.SetLength(0);
       value.Append(result[0]);
     }
@@ -2034,13 +2034,13 @@ internal sealed class MarkupReader : StringUtil {
 
   public void OnStartElement(string namespaceUri, string localName, string qualifiedName, bool isEmpty) {
     if (eventSink != null) {
-      eventSink.AO(namespaceUri, localName, qualifiedName, isEmpty);
+      eventSink.OnStartElement(namespaceUri, localName, qualifiedName, isEmpty);
     }
   }
 
   public void OnEndElement(string namespaceUri, string localName, string qualifiedName, bool isEmpty) {
     if (eventSink != null) {
-      eventSink.AV(namespaceUri, localName, qualifiedName, isEmpty);
+      eventSink.OnEndElement(namespaceUri, localName, qualifiedName, isEmpty);
     }
   }
 
@@ -2052,25 +2052,25 @@ internal sealed class MarkupReader : StringUtil {
 
   public void OnXmlDeclaration(String text) {
     if (eventSink != null) {
-      eventSink.wj(text);
+      eventSink.OnXmlDeclaration(text);
     }
   }
 
   public void OnComment(String text) {
     if (eventSink != null) {
-      eventSink.wN(text);
+      eventSink.OnComment(text);
     }
   }
 
   public void OnProcessingInstruction(String target, String data) {
     if (eventSink != null) {
-      eventSink.yV(target, data);
+      eventSink.OnProcessingInstruction(target, data);
     }
   }
 
   public void OnDoctype(String text) {
     if (eventSink != null) {
-      eventSink.wL(text);
+      eventSink.OnDoctype(text);
     }
   }
 

@@ -7,20 +7,20 @@ using System.Text.RegularExpressions;
 namespace CloudStorage {
 	/// <summary>An element or attribute name: prefix (N), namespace URI (b), local name (pyz), as written (d).</summary>
 	internal sealed class QualifiedName2 {
-		public string N = "";
-		public string b = "";
-		public string pyz = "";
-		public string d = "";
+		public string Prefix = "";
+		public string NamespaceUri = "";
+		public string LocalName = "";
+		public string FullName = "";
 
 		public QualifiedName2(string name) {
-			d = name ?? "";
-			int colon = d.IndexOf(':');
-			N = colon > 0 ? d.Substring(0, colon) : "";
-			pyz = colon > 0 ? d.Substring(colon + 1) : d;
+			FullName = name ?? "";
+			int colon = FullName.IndexOf(':');
+			Prefix = colon > 0 ? FullName.Substring(0, colon) : "";
+			LocalName = colon > 0 ? FullName.Substring(colon + 1) : FullName;
 		}
 
 		public QualifiedName2(string prefix, string localName, string namespaceUri, string name) {
-			N = prefix ?? ""; pyz = localName ?? ""; b = namespaceUri ?? ""; d = name ?? "";
+			Prefix = prefix ?? ""; LocalName = localName ?? ""; NamespaceUri = namespaceUri ?? ""; FullName = name ?? "";
 		}
 	}
 
@@ -29,7 +29,7 @@ namespace CloudStorage {
 		private readonly string uri, prefix;
 		public NamespaceBinding(string uri, string prefix) { this.uri = uri ?? ""; this.prefix = prefix ?? ""; }
 		/// <summary>The namespace URI.</summary>
-		public string J() { return uri; }
+		public string Uri() { return uri; }
 		public string Prefix() { return prefix; }
 	}
 
@@ -40,29 +40,29 @@ namespace CloudStorage {
 		public AttributeEntry(string name, string namespaceUri, string prefix, string value) {
 			this.name = name; this.namespaceUri = namespaceUri; this.prefix = prefix; this.value = value;
 		}
-		public string J() { return name; }
-		public string q() { return value; }
-		public string C() { return prefix; }
+		public string Name() { return name; }
+		public string Value() { return value; }
+		public string Prefix() { return prefix; }
 		public string NamespaceUri() { return namespaceUri; }
-		public void U(string uri) { namespaceUri = uri; }
+		public void SetNamespaceUri(string uri) { namespaceUri = uri; }
 	}
 
 	/// <summary>The namespace bindings of the open elements, one scope per element.</summary>
 	internal sealed class NamespaceScope2 {
 		private readonly List<List<NamespaceBinding>> scopes = new List<List<NamespaceBinding>>();
 
-		public NamespaceScope2() { r(); }
+		public NamespaceScope2() { Reset(); }
 		/// <summary>Back to one empty outer scope.</summary>
-		public void r() { scopes.Clear(); scopes.Add(new List<NamespaceBinding>()); }
+		public void Reset() { scopes.Clear(); scopes.Add(new List<NamespaceBinding>()); }
 		/// <summary>Opens the scope of a new element.</summary>
-		public void p() { scopes.Add(new List<NamespaceBinding>()); }
+		public void Push() { scopes.Add(new List<NamespaceBinding>()); }
 		/// <summary>Closes the innermost scope (the outer one stays).</summary>
-		public void K() { if (scopes.Count > 1) scopes.RemoveAt(scopes.Count - 1); }
-		public void g(NamespaceBinding binding) { scopes[scopes.Count - 1].Add(binding); }
+		public void Pop() { if (scopes.Count > 1) scopes.RemoveAt(scopes.Count - 1); }
+		public void Declare(NamespaceBinding binding) { scopes[scopes.Count - 1].Add(binding); }
 		/// <summary>The bindings of the innermost scope.</summary>
-		public IList<NamespaceBinding> v() { return scopes[scopes.Count - 1]; }
+		public IList<NamespaceBinding> Innermost() { return scopes[scopes.Count - 1]; }
 		/// <summary>The innermost binding of a prefix, or null.</summary>
-		public NamespaceBinding v(string prefix) {
+		public NamespaceBinding Lookup(string prefix) {
 			prefix = prefix ?? "";
 			for (int i = scopes.Count - 1; i >= 0; i--)
 				for (int j = scopes[i].Count - 1; j >= 0; j--)
@@ -74,7 +74,7 @@ namespace CloudStorage {
 	/// <summary>Keeps one string instance per distinct name.</summary>
 	internal sealed class NameAtomizer2 {
 		private readonly Dictionary<string, string> names = new Dictionary<string, string>();
-		public string J(StringBuilder buffer, int start, int end) {
+		public string Intern(StringBuilder buffer, int start, int end) {
 			string name = buffer.ToString(start, end - start);
 			string atom;
 			if (names.TryGetValue(name, out atom)) return atom;
@@ -91,7 +91,7 @@ namespace CloudStorage {
 			parts = (text ?? "").Split(new[] { separator }, StringSplitOptions.RemoveEmptyEntries);
 		}
 		/// <summary>True while steps remain.</summary>
-		public bool I() { return index < parts.Length; }
+		public bool HasNext() { return index < parts.Length; }
 		public string Next() { return parts[index++]; }
 	}
 
@@ -99,33 +99,33 @@ namespace CloudStorage {
 	internal sealed partial class PatternMatcher {
 		private readonly Regex regex;
 		public PatternMatcher(string pattern) { regex = new Regex(pattern); }
-		public PatternMatch v(string input) { return new PatternMatch(regex.Match(input ?? "")); }
+		public PatternMatch Match(string input) { return new PatternMatch(regex.Match(input ?? "")); }
 	}
 
 	internal sealed class PatternMatch {
 		private Match match;
 		public PatternMatch(Match match) { this.match = match; }
 		/// <summary>True when the pattern matched.</summary>
-		public bool x() { return match.Success; }
+		public bool Success() { return match.Success; }
 		/// <summary>The text of a group.</summary>
-		public string C(int group) { return match.Groups[group].Value; }
+		public string Group(int group) { return match.Groups[group].Value; }
 		/// <summary>Moves to the next match; true when there is one.</summary>
-		public bool I() { match = match.NextMatch(); return match.Success; }
+		public bool NextMatch() { match = match.NextMatch(); return match.Success; }
 	}
 
 	/// <summary>Receives MarkupReader's parse events.</summary>
 	internal interface ParseEventSink {
-		void ww(string text);
-		void yO(string prefix, string uri);
-		void wP(string prefix);
-		void wB(string text);
-		void yu(string entity, string[] value);
-		void AO(string namespaceUri, string localName, string qualifiedName, bool isEmpty);
-		void AV(string namespaceUri, string localName, string qualifiedName, bool isEmpty);
-		void wj(string text);
-		void wN(string text);
-		void yV(string target, string data);
-		void wL(string text);
+		void OnText(string text);
+		void OnNamespaceDecl(string prefix, string uri);
+		void OnNamespaceEnd(string prefix);
+		void OnRawText(string text);
+		void ResolveEntity(string entity, string[] value);
+		void OnStartElement(string namespaceUri, string localName, string qualifiedName, bool isEmpty);
+		void OnEndElement(string namespaceUri, string localName, string qualifiedName, bool isEmpty);
+		void OnXmlDeclaration(string text);
+		void OnComment(string text);
+		void OnProcessingInstruction(string target, string data);
+		void OnDoctype(string text);
 		void FireError(int code, string description);
 	}
 
@@ -135,43 +135,43 @@ namespace CloudStorage {
 		private readonly ParseNode parent;
 		private readonly QualifiedName2 name;
 		private readonly List<ParseNode> children = new List<ParseNode>();
-		public ObjectList j;
-		public ObjectList x;
-		public string pxf = "";
-		public int pxg, pxh, Q, pxi;
+		public ObjectList Attributes;
+		public ObjectList Namespaces;
+		public string Text = "";
+		public int Start, End, ContentStart, ContentEnd;
 
 		public ParseNode(ParseNode parent, QualifiedName2 name, ObjectList attributes, ObjectList namespaces, int start, int contentStart) {
-			this.parent = parent; this.name = name; j = attributes; x = namespaces; pxg = start; Q = contentStart;
+			this.parent = parent; this.name = name; Attributes = attributes; Namespaces = namespaces; Start = start; ContentStart = contentStart;
 		}
 
-		public ParseNode p() { return parent; }
-		public void e(ParseNode child) { children.Add(child); }
-		public ObjectList e() { return j; }
+		public ParseNode Parent() { return parent; }
+		public void AddChild(ParseNode child) { children.Add(child); }
+		public ObjectList GetAttributes() { return Attributes; }
 		/// <summary>The element's name as written.</summary>
-		public string v() { return name.d; }
+		public string FullName() { return name.FullName; }
 		/// <summary>The element's text.</summary>
-		public string H() { return pxf; }
-		public void S(string text) { pxf = text; }
+		public string GetText() { return Text; }
+		public void SetText(string text) { Text = text; }
 		/// <summary>The number of child elements.</summary>
-		public int K() { return children.Count; }
+		public int ChildCount() { return children.Count; }
 
 		/// <summary>The 1-based position among the parent's children of the same name.</summary>
 		private int Position() {
 			if (parent == null) return 1;
 			int n = 0;
-			foreach (ParseNode c in parent.children) { if (c.name.d == name.d) n++; if (c == this) break; }
+			foreach (ParseNode c in parent.children) { if (c.name.FullName == name.FullName) n++; if (c == this) break; }
 			return n;
 		}
 
 		/// <summary>The node's absolute path, each step with its position: /a[1]/b[2].</summary>
-		public string r() { return (parent == null ? "" : parent.r()) + "/" + name.d + "[" + Position() + "]"; }
+		public string GetPath() { return (parent == null ? "" : parent.GetPath()) + "/" + name.FullName + "[" + Position() + "]"; }
 
 		/// <summary>Follows the steps from this node. A step is a name (local or as written), "*", "name[i]",
 		/// "[i]" (the i-th child), "." or "..". An absolute path's first step names this (root) node.</summary>
-		public ParseNode J(StringSplitter steps, bool absolute) {
+		public ParseNode Follow(StringSplitter steps, bool absolute) {
 			ParseNode node = this;
 			bool first = absolute;
-			while (steps.I() && node != null) {
+			while (steps.HasNext() && node != null) {
 				string step = steps.Next();
 				if (step == ".") { first = false; continue; }
 				if (step == "..") { node = node.parent; first = false; continue; }
@@ -198,7 +198,7 @@ namespace CloudStorage {
 		}
 
 		private bool Matches(string stepName) {
-			return stepName == "*" || stepName == name.d || stepName == name.pyz;
+			return stepName == "*" || stepName == name.FullName || stepName == name.LocalName;
 		}
 	}
 }
