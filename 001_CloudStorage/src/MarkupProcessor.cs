@@ -84,7 +84,7 @@ namespace CloudStorage
 
 		public string GetOutputText()
 		{
-			return StringUtil2.RawString(writer.x());
+			return StringUtil2.RawString(writer.GetOutput());
 		}
 
 		public int GetErrorCount()
@@ -135,13 +135,13 @@ namespace CloudStorage
 			builder = new StringBuilder();
 			inputFile = "";
 			outputFile = "";
-			formatSettings.v();
+			formatSettings.Reset();
 			overwrite = false;
 			closeInput = false;
 			outputStarted = false;
 			includeXmlDeclaration = true;
 			await parser.@is();
-			writer.W();
+			writer.StartDocument();
 		}
 
 		public async Task ReadInputAsync()
@@ -209,56 +209,56 @@ namespace CloudStorage
 
 		public async Task PrepareAsync()
 		{
-			await writer.l();
+			await writer.EndDocument();
 			outputStarted = false;
 		}
 
 		public async Task CopyFileAsync(string sourcePath, string destinationPath)
 		{
 			await PrepareOutputAsync();
-			await writer.J(sourcePath, destinationPath);
+			await writer.StartElement(sourcePath, destinationPath);
 		}
 
 		public async Task FinishAsync()
 		{
 			await PrepareOutputAsync();
-			await writer.Y();
+			await writer.EndElement();
 		}
 
 		public async Task WriteValueAsync(string name, string value, string extra)
 		{
 			await PrepareOutputAsync();
-			await writer.Y(name, value, extra);
+			await writer.WriteElement(name, value, extra);
 		}
 
 		public async Task AppendTextAsync(string text)
 		{
 			await PrepareOutputAsync();
-			await writer.W(text);
+			await writer.WriteText(text);
 		}
 
 		public async Task ProcessTextAsync(string name)
 		{
 			await PrepareOutputAsync();
-			await writer.x(name);
+			await writer.WriteCData(name);
 		}
 
 		public async Task ProcessFileAsync(string name, string value, string option)
 		{
 			await PrepareOutputAsync();
-			await writer.U(name, value, option);
+			await writer.WriteAttribute(name, value, option);
 		}
 
 		public async Task ParseAsync(string name)
 		{
 			await PrepareOutputAsync();
-			await writer.a(name);
+			await writer.WriteComment(name);
 		}
 
 		public async Task LoadAsync(string name)
 		{
 			await PrepareOutputAsync();
-			await writer.I(name);
+			await writer.WriteRaw(name);
 		}
 
 		public async Task ExportAsync(string name)
@@ -441,20 +441,20 @@ namespace CloudStorage
 			{
 				if (request.IsQuery())
 				{
-					return "" + writer.b();
+					return "" + writer.GetQuote();
 				}
 				// Only the first character of the value is used; an empty value throws
 				// IndexOutOfRangeException.
-				writer.r(request.GetValue()[0]);
+				writer.SetQuote(request.GetValue()[0]);
 				return "";
 			}
 			if (request.Matches("EOL"))
 			{
 				if (request.IsQuery())
 				{
-					return "" + writer.p();
+					return "" + writer.GetEol();
 				}
-				writer.T(request.GetValue());
+				writer.SetEol(request.GetValue());
 				return "";
 			}
 			if (request.Matches("IncludeXMLDeclaration"))
@@ -470,9 +470,9 @@ namespace CloudStorage
 			{
 				if (request.IsQuery())
 				{
-					return "" + writer.C();
+					return "" + writer.GetIndent();
 				}
-				writer.b(request.GetValue());
+				writer.SetIndent(request.GetValue());
 				return "";
 			}
 			if (request.Matches("ExtraSpaceChars"))
@@ -567,14 +567,14 @@ namespace CloudStorage
 				}
 				// Target, stream and close flag go to the writer before the declaration, so the
 				// declaration lands in the same destination as the body.
-				writer.U(outputFile);
-				writer.v(outputStream);
-				writer.l(closeOutputStream);
+				writer.SetOutputFile(outputFile);
+				writer.SetOutputStream(outputStream);
+				writer.SetCloseStream(closeOutputStream);
 				// The declaration is written only when IncludeXMLDeclaration is true and
 				// formatSettings.l() is false.
-				if (!formatSettings.l() && includeXmlDeclaration)
+				if (!formatSettings.IsOmitted() && includeXmlDeclaration)
 				{
-					await writer.M(formatSettings.e(), !StringUtil2.IsNullOrEmpty(formatSettings.M()), formatSettings.a());
+					await writer.WriteDeclaration(formatSettings.GetVersion(), !StringUtil2.IsNullOrEmpty(formatSettings.GetStandalone()), formatSettings.GetEncoding());
 				}
 				outputStarted = true;
 			}

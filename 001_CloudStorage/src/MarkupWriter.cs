@@ -55,21 +55,21 @@ namespace CloudStorage {
 		private string encoding;
 		private bool omit;
 
-		public FormatSettings() { v(); }
+		public FormatSettings() { Reset(); }
 
 		/// <summary>Back to version 1.0, no standalone, no encoding, declaration written.</summary>
-		public void v() {
+		public void Reset() {
 			version = "1.0";
 			standalone = "";
 			encoding = "";
 			omit = false;
 		}
 
-		public string e() { return version; }
-		public string M() { return standalone; }
-		public string a() { return encoding; }
+		public string GetVersion() { return version; }
+		public string GetStandalone() { return standalone; }
+		public string GetEncoding() { return encoding; }
 		/// <summary>True when no declaration is to be written.</summary>
-		public bool l() { return omit; }
+		public bool IsOmitted() { return omit; }
 	}
 
 	/// <summary>
@@ -94,21 +94,21 @@ namespace CloudStorage {
 			this.processor = processor;
 		}
 
-		public char b() { return quote; }
-		public void r(char value) { quote = value; }
-		public string p() { return eol; }
-		public void T(string value) { eol = value ?? ""; }
-		public string C() { return indent; }
-		public void b(string value) { indent = value ?? ""; }
-		public void U(string file) { outputFile = file ?? ""; }
-		public void v(IAuthMethod stream) { outputStream = stream; }
-		public void l(bool close) { closeStream = close; }
+		public char GetQuote() { return quote; }
+		public void SetQuote(char value) { quote = value; }
+		public string GetEol() { return eol; }
+		public void SetEol(string value) { eol = value ?? ""; }
+		public string GetIndent() { return indent; }
+		public void SetIndent(string value) { indent = value ?? ""; }
+		public void SetOutputFile(string file) { outputFile = file ?? ""; }
+		public void SetOutputStream(IAuthMethod stream) { outputStream = stream; }
+		public void SetCloseStream(bool close) { closeStream = close; }
 
 		/// <summary>The document written so far (the last closed one), in the charset.</summary>
-		public byte[] x() { return output.Length > 0 || text.Length == 0 ? output : awn.Encode(text.ToString()); }
+		public byte[] GetOutput() { return output.Length > 0 || text.Length == 0 ? output : awn.Encode(text.ToString()); }
 
 		/// <summary>Starts a new document.</summary>
-		public void W() {
+		public void StartDocument() {
 			text.Length = 0;
 			open.Clear();
 			output = CharsetHolder.awa;
@@ -117,7 +117,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The XML declaration.</summary>
-		public async Task M(string version, bool standalone, string encoding) {
+		public async Task WriteDeclaration(string version, bool standalone, string encoding) {
 			text.Append("<?xml version=").Append(quote).Append(version).Append(quote);
 			if (!string.IsNullOrEmpty(encoding)) text.Append(" encoding=").Append(quote).Append(encoding).Append(quote);
 			if (standalone) text.Append(" standalone=").Append(quote).Append("yes").Append(quote);
@@ -125,7 +125,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Opens an element; a namespace URI is declared for the name's prefix.</summary>
-		public async Task J(string name, string namespaceUri) {
+		public async Task StartElement(string name, string namespaceUri) {
 			CloseStartTag();
 			NewLine(open.Count);
 			text.Append('<').Append(name);
@@ -139,7 +139,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>An attribute of the element just opened.</summary>
-		public async Task U(string name, string namespaceUri, string value) {
+		public async Task WriteAttribute(string name, string namespaceUri, string value) {
 			if (!startTagOpen) throw new ApiException(401, "No element is open to take attribute " + name + ".");
 			if (!string.IsNullOrEmpty(namespaceUri)) {
 				int colon = name.IndexOf(':');
@@ -149,7 +149,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Closes the innermost open element.</summary>
-		public async Task Y() {
+		public async Task EndElement() {
 			if (open.Count == 0) throw new ApiException(402, "No element is open.");
 			string name = open.Pop();
 			if (startTagOpen) {
@@ -164,41 +164,41 @@ namespace CloudStorage {
 		}
 
 		/// <summary>An element with its text.</summary>
-		public async Task Y(string name, string namespaceUri, string value) {
-			await J(name, namespaceUri);
-			await W(value);
+		public async Task WriteElement(string name, string namespaceUri, string value) {
+			await StartElement(name, namespaceUri);
+			await WriteText(value);
 			childElements = false;
-			await Y();
+			await EndElement();
 		}
 
 		/// <summary>Text, escaped.</summary>
-		public async Task W(string value) {
+		public async Task WriteText(string value) {
 			CloseStartTag();
 			text.Append(Escape(value, false));
 		}
 
 		/// <summary>A CDATA section.</summary>
-		public async Task x(string value) {
+		public async Task WriteCData(string value) {
 			CloseStartTag();
 			text.Append("<![CDATA[").Append(value).Append("]]>");
 		}
 
 		/// <summary>A comment.</summary>
-		public async Task a(string value) {
+		public async Task WriteComment(string value) {
 			CloseStartTag();
 			NewLine(open.Count);
 			text.Append("<!--").Append(value).Append("-->");
 		}
 
 		/// <summary>Raw markup, as given.</summary>
-		public async Task I(string value) {
+		public async Task WriteRaw(string value) {
 			CloseStartTag();
 			text.Append(value);
 		}
 
 		/// <summary>Closes the open elements and delivers the document.</summary>
-		public async Task l() {
-			while (open.Count > 0) await Y();
+		public async Task EndDocument() {
+			while (open.Count > 0) await EndElement();
 			output = awn.Encode(text.ToString());
 			text.Length = 0;
 			try {
