@@ -37,7 +37,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                     if (name.StartsWith("#", StringComparison.Ordinal))
                     {
                         int code = int.Parse(StringUtil2.SubstringFrom(name, 1));
-                        result.Append(pY(code));
+                        result.Append(CodePointText(code));
                     } else if (StringUtil2.EqualsIgnoreCase(name, "lt"))
                     {
                         result.Append('<');
@@ -111,7 +111,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
                             next = text[index + 1];
                             if (char.IsSurrogatePair(current, next))
                             {
-                                result.Append("&#" + r(current, next) + ";");
+                                result.Append("&#" + CodePointOf(current, next) + ";");
                                 index++;
                             }
                             else { result.Append("&#" + (int)current + ";"); }
@@ -173,7 +173,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         string converted;
         if (text != null)
         {
-            converted = CodecOptions.pS(text);
+            converted = CodecOptions.ToPunycode(text);
             this.c.Write(this.awn.Encode(converted));
         }
 
@@ -195,7 +195,7 @@ internal sealed partial class CodecOptions : IConnectionSettings
         string converted;
         if (text != null)
         {
-            converted = CodecOptions.pi(text);
+            converted = CodecOptions.FromPunycode(text);
             this.c.Write(this.awn.Encode(converted));
         }
 

@@ -161,14 +161,14 @@ namespace CloudStorage
                     while (done < totalLength)
                     {
                         partCrc = new Crc32();
-                        c.Write(awn.Encode(C(partNumber, gxc, totalLength, gwn) + "\r\n"));
+                        c.Write(awn.Encode(YBeginHeader(partNumber, gxc, totalLength, gwn) + "\r\n"));
                         partLength = done + gxb > totalLength ? totalLength - done : gxb;
 
-                        c.Write(awn.Encode(S(done, partLength) + "\r\n"));
+                        c.Write(awn.Encode(YPartLine(done, partLength) + "\r\n"));
 
                         await AO(partLength, partCrc, fileCrc);
 
-                        partTrailer = q(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
+                        partTrailer = YEndPartTrailer(partNumber, partLength, partCrc, done + partLength == totalLength ? fileCrc : null) + "\r\n";
 
                         c.Write(awn.Encode(partTrailer));
                         done += partLength;
@@ -177,9 +177,9 @@ namespace CloudStorage
                 }
                 else
                 {
-                    c.Write(awn.Encode(C(0, gxc, totalLength, gwn) + "\r\n"));
+                    c.Write(awn.Encode(YBeginHeader(0, gxc, totalLength, gwn) + "\r\n"));
                     await AO(totalLength, null, fileCrc);
-                    trailer = U(totalLength, fileCrc);
+                    trailer = YEndTrailer(totalLength, fileCrc);
                     c.Write(awn.Encode(trailer));
                 }
             }
@@ -254,7 +254,7 @@ namespace CloudStorage
                         {
                             if (line.IndexOf(" part=", StringComparison.Ordinal) != -1)
                             {
-                                As(line, " pcrc32=", partCrc);
+                                CheckTrailerCrc(line, " pcrc32=", partCrc);
                             }
                             partCrc = new Crc32();
                             trailer = line;
@@ -278,7 +278,7 @@ namespace CloudStorage
                 case 1:
                     try
                     {
-                        Z(trailer, " crc32=");
+                        TrailerNumber(trailer, " crc32=");
                     }
                     catch (Exception)
                     {
@@ -287,7 +287,7 @@ namespace CloudStorage
                     break;
             }
 
-            As(trailer, " crc32=", fileCrc);
+            CheckTrailerCrc(trailer, " crc32=", fileCrc);
         }
 
         internal async Task r(byte[] data, int count, Crc32 partCrc, Crc32 fileCrc)

@@ -93,7 +93,7 @@ namespace CloudStorage {
 		internal void C(bool value) { SetReportProgress(value); }
 		internal void U(byte[] data) { SetDecodedOutput(data); }
 		internal void W(int format) { SetFormatCode(format); }
-		internal byte[] J() { return GetInputBytes(); }
+		internal byte[] InputBytes() { return GetInputBytes(); }
 		/// <summary>Encodes the decoded data (mode 2).</summary>
 		internal void e() { RunMode(2); }
 		internal Task pN(int mode) { return RunModeAsync(mode); }
@@ -110,10 +110,10 @@ namespace CloudStorage {
 		internal Task FlushLineAsync() { return FlushQuotedPrintableLineAsync(); }
 		internal Task FlushAsync(bool final) { return ProcessAsync(Input, Output, final); }
 		private Task ProcessAsync(ByteStream source, ByteStream sink, bool final) { return Base64DecodeAsync(source, sink, final); }
-		internal static string pY(int codePoint) { return CodePointToString(codePoint); }
-		internal static int r(char high, char low) { return ToCodePoint(high, low); }
-		internal static string pS(string text) { return PunycodeEncode(text); }
-		internal static string pi(string text) { return PunycodeDecode(text); }
+		internal static string CodePointText(int codePoint) { return CodePointToString(codePoint); }
+		internal static int CodePointOf(char high, char low) { return ToCodePoint(high, low); }
+		internal static string ToPunycode(string text) { return PunycodeEncode(text); }
+		internal static string FromPunycode(string text) { return PunycodeDecode(text); }
 		internal static bool IsSafeChar(int ch) { return IsQuotedPrintableSafe(ch); }
 		internal static byte[] ToHex(byte[] data, bool uppercase) { return HexEncode(data, uppercase); }
 		internal static int HexDecode(byte[] source, int sourceOffset, byte[] target, int targetOffset, int count) { return HexDecodeInto(source, sourceOffset, target, targetOffset, count); }
@@ -144,12 +144,12 @@ namespace CloudStorage {
 		}
 
 		// The yEnc lines and checks of CodecOptions.HmacYEnc.cs.
-		internal string C(int part, int lineSize, long fileSize, string name) { return BuildYBeginHeader(part, lineSize, fileSize, name); }
-		internal string S(long begin, long length) { return BuildYPartLine(begin, length); }
-		internal string q(long part, long size, Crc32 partCrc, Crc32 fullCrc) { return BuildYEndPartTrailer(part, size, partCrc, fullCrc); }
-		internal string U(long size, Crc32 fullCrc) { return BuildYEndTrailer(size, fullCrc); }
+		internal string YBeginHeader(int part, int lineSize, long fileSize, string name) { return BuildYBeginHeader(part, lineSize, fileSize, name); }
+		internal string YPartLine(long begin, long length) { return BuildYPartLine(begin, length); }
+		internal string YEndPartTrailer(long part, long size, Crc32 partCrc, Crc32 fullCrc) { return BuildYEndPartTrailer(part, size, partCrc, fullCrc); }
+		internal string YEndTrailer(long size, Crc32 fullCrc) { return BuildYEndTrailer(size, fullCrc); }
 		internal void q(string line, string head) { RequirePrefix(line, head); }
-		internal void As(string line, string head, Crc32 crc) { VerifyTrailerCrc(line, head, crc); }
-		internal int Z(string line, string head) { return ParseTrailerNumber(line, head); }
+		internal void CheckTrailerCrc(string line, string head, Crc32 crc) { VerifyTrailerCrc(line, head, crc); }
+		internal int TrailerNumber(string line, string head) { return ParseTrailerNumber(line, head); }
 	}
 }

@@ -754,7 +754,7 @@ namespace CloudStorage {
       catch (ApiException) {
         output.AppendBytes(CharsetHolder.awa);
       }
-      output.AppendBytes(codec.J());
+      output.AppendBytes(codec.InputBytes());
     }
 
     protected internal void CreateLocalFile() {
