@@ -208,8 +208,8 @@ namespace CloudStorage
 			}
 			if (request.Matches("IdleTimeout"))
 			{
-				if (request.IsQuery()) return localParams.H.ToString();
-				localParams.H = request.GetInt();
+				if (request.IsQuery()) return localParams.MaxIdleTimeout.ToString();
+				localParams.MaxIdleTimeout = request.GetInt();
 				return "";
 			}
 			if (request.Matches("KeepAlive"))
@@ -494,13 +494,13 @@ namespace CloudStorage
 				{
 					// A peer close received while connected surfaces to the caller as an
 					// ApiException carrying the peer's error code and reason.
-					if (IsConnected()) throw new ApiException((int)error.J, error.g());
+					if (IsConnected()) throw new ApiException((int)error.ErrorCode, error.GetReason());
 					return;
 				}
 				// The close delay is three PTO periods, capped at MaxCloseDelay seconds unless
 				// that setting is negative. For example, a PTO of 400 ms gives 1200 ms, and a PTO
 				// of 1500 ms gives 4500 ms, which is capped to 3000 ms by the default of 3.
-				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().O);
+				long closeDelay = 3L * rttEstimator.U(GetPeerParameters() == null ? 0 : GetPeerParameters().MaxAckDelay);
 				if (maxCloseDelaySeconds >= 0 && closeDelay > maxCloseDelaySeconds * 1000) closeDelay = maxCloseDelaySeconds * 1000;
 				long deadline = closeDelay + MonotonicClock.NowMilliseconds();
 				while (MonotonicClock.NowMilliseconds() < deadline)
@@ -527,7 +527,7 @@ namespace CloudStorage
 				{
 				}
 				connectionState = 7;
-				await SendCloseFrameAsync((int)error.J, StringUtil2.RawString(error.C));
+				await SendCloseFrameAsync((int)error.ErrorCode, StringUtil2.RawString(error.Reason));
 			}
 		}
 
@@ -550,7 +550,7 @@ namespace CloudStorage
 				}
 				// The server's source connection id from its Initial becomes the destination id
 				// for later packets.
-				connectionIds.U(((InitialPacket)packet).v());
+				connectionIds.SetRemoteId(((InitialPacket)packet).v());
 			}
 			else if (packet is RetryPacket)
 			{
@@ -563,10 +563,10 @@ namespace CloudStorage
 					return;
 				}
 				packetNumbers = new SendManager(this);
-				connectionIds.U(((LongHeaderPacket)retry).v());
+				connectionIds.SetRemoteId(((LongHeaderPacket)retry).v());
 				var token = retry.C();
 				var tag = retry.v();
-				var originalId = connectionIds.H();
+				var originalId = connectionIds.GetOriginalId();
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
 				var expectedTag = tls.e(originalId, token);
@@ -846,7 +846,7 @@ namespace CloudStorage
 					case 24:
 					{
 						NewConnectionIdFrame2 newId = (NewConnectionIdFrame2)frame;
-						connectionIds.g(newId.ConnectionId, newId.SequenceNumber);
+						connectionIds.AddSpareId(newId.ConnectionId, newId.SequenceNumber);
 						break;
 					}
 					case 25:
@@ -1298,7 +1298,7 @@ namespace CloudStorage
 				case 2:
 				{
 					ObjectList2 frames = new ObjectList2();
-					localParams.hos = connectionIds.x();
+					localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
 					LogVerbose("Transport Parameter: " + localParams);
 					byte[] clientHello = await tls.C(localParams);
 					CryptoFrame2 crypto = new CryptoFrame2(0L, clientHello);
@@ -1338,9 +1338,9 @@ namespace CloudStorage
 				case 4:
 				{
 					OneRttPacket packet = new OneRttPacket();
-					packet.x(connectionIds.I());
+					packet.x(connectionIds.GetRemoteId());
 					packet.C(packetNumbers.bytesInFlight++);
-					packet.x(connectionIds.I());
+					packet.x(connectionIds.GetRemoteId());
 					await TransmitPacketAsync(packet);
 					break;
 				}
@@ -1452,8 +1452,8 @@ namespace CloudStorage
 		{
 			InitialPacket packet = new InitialPacket();
 			packet.J(sendSequence);
-			((LongHeaderPacket)packet).C(connectionIds.x());
-			packet.q(connectionIds.I());
+			((LongHeaderPacket)packet).C(connectionIds.GetLocalId());
+			packet.q(connectionIds.GetRemoteId());
 			((QuicPacket)packet).C(packetNumbers.totalSent++);
 			packet.C(version);
 			for (int i = 0; i < frames.Count; i++)
@@ -1475,11 +1475,11 @@ namespace CloudStorage
 		{
 			HandshakePacket packet = new HandshakePacket();
 			packet.J(sendSequence);
-			packet.C(connectionIds.x());
-			packet.q(connectionIds.I());
+			packet.C(connectionIds.GetLocalId());
+			packet.q(connectionIds.GetRemoteId());
 			((QuicPacket)packet).C(packetNumbers.totalAcked++);
-			packet.C(connectionIds.x());
-			packet.q(connectionIds.I());
+			packet.C(connectionIds.GetLocalId());
+			packet.q(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
 				Frame2 frame = (Frame2)frames[i];
@@ -1504,9 +1504,9 @@ namespace CloudStorage
 				frames.Add(ack);
 			}
 			OneRttPacket packet = new OneRttPacket();
-			packet.x(connectionIds.I());
+			packet.x(connectionIds.GetRemoteId());
 			packet.C(packetNumbers.bytesInFlight++);
-			packet.x(connectionIds.I());
+			packet.x(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
 				packet.l((Frame2)frames[i]);
@@ -1518,7 +1518,7 @@ namespace CloudStorage
 		#region Properties
 		public bool IsConnected() { return connectionState == 4; }
 		public void LogHandshake(string message) { tls.b(message); }
-		public int GetLocalStreamLimit() { return localParams.i; }
+		public int GetLocalStreamLimit() { return localParams.AckDelayExponent; }
 		public long GetStreamWindow() { return initialStreamWindow; }
 		public long GetMaxWindow() { return maxStreamWindow; }
 
@@ -1716,14 +1716,14 @@ namespace CloudStorage
 		{
 			peerParams = tls.H();
 			LogVerbose("Transport Parameter (Peer): " + peerParams);
-			flowController.H(peerParams.f);
+			flowController.H(peerParams.MaxData);
 			// The idle timeout is the smaller of the two advertised values. For example, 30000
 			// locally and 10000 from the peer gives 10000. When both are zero, the timeout is
 			// disabled. When only one is non-zero, the minimum is zero, which also leaves the
 			// timeout disabled.
-			if (peerParams.H != 0 || localParams.H != 0)
+			if (peerParams.MaxIdleTimeout != 0 || localParams.MaxIdleTimeout != 0)
 			{
-				idleTimeoutMs = peerParams.H < localParams.H ? peerParams.H : localParams.H;
+				idleTimeoutMs = peerParams.MaxIdleTimeout < localParams.MaxIdleTimeout ? peerParams.MaxIdleTimeout : localParams.MaxIdleTimeout;
 			}
 			else
 			{
@@ -1731,10 +1731,10 @@ namespace CloudStorage
 			}
 			// Local limits govern streams the peer opens, and the peer's limits govern streams
 			// opened here.
-			streams.g(localParams.n);
-			streams.D((long)localParams.L);
-			streams.x((long)peerParams.n);
-			streams.o(peerParams.L);
+			streams.g(localParams.MaxStreamsBidi);
+			streams.D((long)localParams.MaxStreamsUni);
+			streams.x((long)peerParams.MaxStreamsBidi);
+			streams.o(peerParams.MaxStreamsUni);
 		}
 
 		public async Task FinishHandshakeAsync()

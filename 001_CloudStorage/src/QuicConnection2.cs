@@ -137,7 +137,7 @@ namespace CloudStorage
         }
         public int GetMaxPacketSize()
         {
-            return localParams.i;
+            return localParams.AckDelayExponent;
         }
         public long GetStreamReceiveWindow()
         {
@@ -245,8 +245,8 @@ namespace CloudStorage
             else if (setting.Is("IdleTimeout"))
             {
                 if (setting.IsGet())
-                    return localParams.H.ToString() ?? "";
-                localParams.H = setting.IntValue();
+                    return localParams.MaxIdleTimeout.ToString() ?? "";
+                localParams.MaxIdleTimeout = setting.IntValue();
             }
             else if (setting.Is("KeepAlive"))
             {
@@ -534,13 +534,13 @@ namespace CloudStorage
                     // A close from the peer on a connected connection surfaces as an exception
                     // carrying the peer's error code. The finally block still tears down and
                     // reports OnClosed.
-                    throw new ServiceException((int)closeFrame.J, closeFrame.g());
+                    throw new ServiceException((int)closeFrame.ErrorCode, closeFrame.GetReason());
                 }
 
                 // The close delay is three times the RTT estimate, capped at maxCloseDelaySeconds.
                 // Example: an estimate of 2000 ms gives 6000 ms, which a cap of 3 s cuts to 3000
                 // ms. A negative setting removes the cap.
-                long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().O);
+                long delay = 3 * rtt.U(GetPeerParams() == null ? 0 : GetPeerParams().MaxAckDelay);
                 if (maxCloseDelaySeconds >= 0 && delay > maxCloseDelaySeconds * 1000)
                     delay = maxCloseDelaySeconds * 1000;
                 long deadline = delay + ArrayUtil.NowMilliseconds();
@@ -568,7 +568,7 @@ namespace CloudStorage
                 }
 
                 state = 7;
-                this.OnClosed((int)closeFrame.J, ByteArrayHelper.DecodeText(closeFrame.C));
+                this.OnClosed((int)closeFrame.ErrorCode, ByteArrayHelper.DecodeText(closeFrame.Reason));
             }
         }
 
@@ -596,7 +596,7 @@ namespace CloudStorage
                 InitialPacket initial = (InitialPacket)packet;
 
                 // The connection id from the peer's Initial is recorded before frame processing.
-                connectionIds.U(initial.v());
+                connectionIds.SetRemoteId(initial.v());
             }
             else if (packet is RetryPacket)
             {
@@ -611,11 +611,11 @@ namespace CloudStorage
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
                 ackTracker = new SendManager(this);
-                connectionIds.U(((LongHeaderPacket)retry).v());
+                connectionIds.SetRemoteId(((LongHeaderPacket)retry).v());
 
                 byte[] retryToken = retry.C();
                 byte[] integrityTag = retry.v();
-                byte[] originalConnectionId = connectionIds.H();
+                byte[] originalConnectionId = connectionIds.GetOriginalId();
                 byte[] expectedTag = this.tls.e(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
@@ -895,7 +895,7 @@ namespace CloudStorage
                         break;
                     case 24:
                         NewConnectionIdFrame2 newIdFrame = (NewConnectionIdFrame2)frame;
-                        connectionIds.g(newIdFrame.ConnectionId, newIdFrame.SequenceNumber);
+                        connectionIds.AddSpareId(newIdFrame.ConnectionId, newIdFrame.SequenceNumber);
                         break;
                     case 25:
                         RaiseError(1999, "Receive unsupported frame: RETIRE_CONN_ID");
@@ -1380,7 +1380,7 @@ namespace CloudStorage
                 case 1:
                 case 2:
                     ObjectList2 initialFrames = new ObjectList2();
-                    localParams.hos = connectionIds.x();
+                    localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
                     LogVerbose("Transport Parameter: " + localParams);
                     byte[] clientHello = this.tls.C(localParams).GetAwaiter().GetResult();
                     CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
@@ -1420,9 +1420,9 @@ namespace CloudStorage
                     return;
                 case 4:
                     OneRttPacket appPacket = new OneRttPacket();
-                    appPacket.x(connectionIds.I());
+                    appPacket.x(connectionIds.GetRemoteId());
                     appPacket.C(ackTracker.bytesInFlight++);
-                    appPacket.x(connectionIds.I());
+                    appPacket.x(connectionIds.GetRemoteId());
                     packet = appPacket;
                     break;
                 default:
@@ -1542,8 +1542,8 @@ namespace CloudStorage
         {
             InitialPacket packet = new InitialPacket();
             packet.J(initialPacketNumber);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
+            packet.C(connectionIds.GetLocalId());
+            packet.q(connectionIds.GetRemoteId());
             ((QuicPacket)packet).C(ackTracker.totalSent++);
             packet.C(version);
             for (int index = 0; index < frames.Count; index++)
@@ -1564,11 +1564,11 @@ namespace CloudStorage
         {
             HandshakePacket packet = new HandshakePacket();
             packet.J(initialPacketNumber);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
+            packet.C(connectionIds.GetLocalId());
+            packet.q(connectionIds.GetRemoteId());
             ((QuicPacket)packet).C(ackTracker.totalAcked++);
-            packet.C(connectionIds.x());
-            packet.q(connectionIds.I());
+            packet.C(connectionIds.GetLocalId());
+            packet.q(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
@@ -1592,9 +1592,9 @@ namespace CloudStorage
             }
 
             OneRttPacket packet = new OneRttPacket();
-            packet.x(connectionIds.I());
+            packet.x(connectionIds.GetRemoteId());
             packet.C(ackTracker.bytesInFlight++);
-            packet.x(connectionIds.I());
+            packet.x(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
                 packet.l((Frame2)frames[index]);
@@ -1810,13 +1810,13 @@ namespace CloudStorage
         {
             peerParams = this.tls.H();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
-            flowControl.H(peerParams.f);
+            flowControl.H(peerParams.MaxData);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
             // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
             // 10000 → 10000.
-            if (peerParams.H != 0 || localParams.H != 0)
+            if (peerParams.MaxIdleTimeout != 0 || localParams.MaxIdleTimeout != 0)
             {
-                idleTimeoutMs = (peerParams.H < localParams.H ? peerParams.H : localParams.H);
+                idleTimeoutMs = (peerParams.MaxIdleTimeout < localParams.MaxIdleTimeout ? peerParams.MaxIdleTimeout : localParams.MaxIdleTimeout);
             }
             else
             {
@@ -1824,10 +1824,10 @@ namespace CloudStorage
             }
 
             // Local limits bound incoming streams and peer limits bound the streams we open.
-            streams.g(localParams.n);
-            streams.D(localParams.L);
-            streams.x(peerParams.n);
-            streams.o(peerParams.L);
+            streams.g(localParams.MaxStreamsBidi);
+            streams.D(localParams.MaxStreamsUni);
+            streams.x(peerParams.MaxStreamsBidi);
+            streams.o(peerParams.MaxStreamsUni);
         }
         public void OnHandshakeConfirmed()
         {

@@ -62,7 +62,7 @@ namespace CloudStorage
 				if (p1.g())
 				{
 					long s = AckFrame2.ScaleDelayFromWire((long)p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
-					i = (int)Math.Min(s, (long)this.sendManager.C.GetPeerParameters().O);
+					i = (int)Math.Min(s, (long)this.sendManager.C.GetPeerParameters().MaxAckDelay);
 				}
 				this.sendManager.congestionController.e((int)(l - p1.l), i);
 				if (this.sendManager.C.ShouldLogRtt())
@@ -520,7 +520,7 @@ namespace CloudStorage
 				}
 				if (this.C.IsOneRttKeyReady() && z.HasUnackedPackets())
 				{
-					long w = z.LastAckElicitingSentTime + dur + this.C.GetPeerParameters().O * (1 << this.ptoCount);
+					long w = z.LastAckElicitingSentTime + dur + this.C.GetPeerParameters().MaxAckDelay * (1 << this.ptoCount);
 					if ((y1 == 0) || ((w > 0) && (w < y1)))
 					{
 						y1 = w;

@@ -11,38 +11,38 @@ namespace CloudStorage {
 	/// Decode give their TLS extension form.
 	/// </summary>
 	internal sealed class TransportParameters {
-		public int H = 30000;
-		public long f = 1048576;
-		public long L = 100;
-		public int n = 100;
-		public int i = 3;
-		public int O = 25;
+		public int MaxIdleTimeout = 30000;
+		public long MaxData = 1048576;
+		public long MaxStreamsUni = 100;
+		public int MaxStreamsBidi = 100;
+		public int AckDelayExponent = 3;
+		public int MaxAckDelay = 25;
 		public long StreamData = 262144;
 		/// <summary>The peer's initial data limit of the unidirectional streams this side opens.</summary>
 		public long StreamDataUni = 262144;
-		public byte[] hos = new byte[0];
+		public byte[] InitialSourceConnectionId = new byte[0];
 
 		/// <summary>The quic_transport_parameters extension value.</summary>
 		public byte[] Encode() {
 			PacketBuffer2 output = new PacketBuffer2();
-			Put(output, 0x01, H);
-			Put(output, 0x04, f);
+			Put(output, 0x01, MaxIdleTimeout);
+			Put(output, 0x04, MaxData);
 			Put(output, 0x05, StreamData);
 			Put(output, 0x06, StreamData);
 			Put(output, 0x07, StreamData);
-			Put(output, 0x08, n);
-			Put(output, 0x09, L);
-			Put(output, 0x0a, i);
-			Put(output, 0x0b, O);
+			Put(output, 0x08, MaxStreamsBidi);
+			Put(output, 0x09, MaxStreamsUni);
+			Put(output, 0x0a, AckDelayExponent);
+			Put(output, 0x0b, MaxAckDelay);
 			output.WriteVarInt(0x0f);
-			output.WriteBytesWithLength(hos);
+			output.WriteBytesWithLength(InitialSourceConnectionId);
 			return output.ToArray();
 		}
 
 		/// <summary>Reads the peer's quic_transport_parameters extension value (absent ones are 0, as RFC 9000 says,
 		/// but the ACK delay exponent 3 and max ACK delay 25).</summary>
 		public static TransportParameters Decode(byte[] data) {
-			TransportParameters result = new TransportParameters { H = 0, f = 0, L = 0, n = 0, StreamData = 0, StreamDataUni = 0 };
+			TransportParameters result = new TransportParameters { MaxIdleTimeout = 0, MaxData = 0, MaxStreamsUni = 0, MaxStreamsBidi = 0, StreamData = 0, StreamDataUni = 0 };
 			PacketBuffer2 input = new PacketBuffer2(data);
 			while (input.GetRemaining() > 0) {
 				long id = input.ReadVarInt();
@@ -50,23 +50,23 @@ namespace CloudStorage {
 				byte[] value = input.ReadBytes(length);
 				PacketBuffer2 field = new PacketBuffer2(value);
 				switch (id) {
-					case 0x01: result.H = (int)field.ReadVarInt(); break;
-					case 0x04: result.f = field.ReadVarInt(); break;
+					case 0x01: result.MaxIdleTimeout = (int)field.ReadVarInt(); break;
+					case 0x04: result.MaxData = field.ReadVarInt(); break;
 					// initial_max_stream_data_bidi_remote: the peer's limit for the streams this side opens.
 					case 0x06: result.StreamData = field.ReadVarInt(); break;
 					case 0x07: result.StreamDataUni = field.ReadVarInt(); break;
-					case 0x08: result.n = (int)field.ReadVarInt(); break;
-					case 0x09: result.L = field.ReadVarInt(); break;
-					case 0x0a: result.i = (int)field.ReadVarInt(); break;
-					case 0x0b: result.O = (int)field.ReadVarInt(); break;
-					case 0x0f: result.hos = value; break;
+					case 0x08: result.MaxStreamsBidi = (int)field.ReadVarInt(); break;
+					case 0x09: result.MaxStreamsUni = field.ReadVarInt(); break;
+					case 0x0a: result.AckDelayExponent = (int)field.ReadVarInt(); break;
+					case 0x0b: result.MaxAckDelay = (int)field.ReadVarInt(); break;
+					case 0x0f: result.InitialSourceConnectionId = value; break;
 				}
 			}
 			return result;
 		}
 
 		public override string ToString() {
-			return "IdleTimeout: " + H + ", MaxData: " + f + ", MaxStreamData: " + StreamData + ", MaxStreamsBidi: " + n + ", MaxStreamsUni: " + L + ", AckDelayExponent: " + i + ", MaxAckDelay: " + O;
+			return "IdleTimeout: " + MaxIdleTimeout + ", MaxData: " + MaxData + ", MaxStreamData: " + StreamData + ", MaxStreamsBidi: " + MaxStreamsBidi + ", MaxStreamsUni: " + MaxStreamsUni + ", AckDelayExponent: " + AckDelayExponent + ", MaxAckDelay: " + MaxAckDelay;
 		}
 
 		private static void Put(PacketBuffer2 output, int id, long value) {
@@ -86,13 +86,13 @@ namespace CloudStorage {
 
 		public ConnectionIdSource() { remote = original; }
 
-		public byte[] x() { return local; }
-		public byte[] I() { return remote; }
-		public byte[] H() { return original; }
+		public byte[] GetLocalId() { return local; }
+		public byte[] GetRemoteId() { return remote; }
+		public byte[] GetOriginalId() { return original; }
 		/// <summary>The server's source id (from its Initial or Retry packet) becomes the destination id.</summary>
-		public void U(byte[] id) { if (id != null && id.Length > 0) remote = id; }
+		public void SetRemoteId(byte[] id) { if (id != null && id.Length > 0) remote = id; }
 		/// <summary>A NEW_CONNECTION_ID from the server.</summary>
-		public void g(byte[] id, long sequence) { spare[sequence] = id; }
+		public void AddSpareId(byte[] id, long sequence) { spare[sequence] = id; }
 
 		private static byte[] Random(int length) {
 			byte[] id = new byte[length];
@@ -104,39 +104,39 @@ namespace CloudStorage {
 	/// <summary>CONNECTION_CLOSE (28: a transport error with the frame type that caused it, 29: an application error).</summary>
 	internal sealed class ConnectionError : Frame2 {
 		/// <summary>The error code.</summary>
-		public long J;
+		public long ErrorCode;
 		/// <summary>The reason phrase (UTF-8).</summary>
-		public byte[] C = new byte[0];
+		public byte[] Reason = new byte[0];
 		public long ErrorFrameType;
 
 		public ConnectionError(int type) { frameType = type; }
 		public ConnectionError(int type, long code, string reason, int errorFrameType) {
 			frameType = type;
-			J = code;
-			C = Encoding.UTF8.GetBytes(reason ?? "");
+			ErrorCode = code;
+			Reason = Encoding.UTF8.GetBytes(reason ?? "");
 			ErrorFrameType = errorFrameType;
 		}
 
 		/// <summary>The reason phrase.</summary>
-		public string g() { return Encoding.UTF8.GetString(C); }
+		public string GetReason() { return Encoding.UTF8.GetString(Reason); }
 		public override bool IsAckEliciting() { return false; }
 
 		public override void ReadFrom(PacketBuffer2 a) {
-			J = a.ReadVarInt();
+			ErrorCode = a.ReadVarInt();
 			if (frameType == 28) ErrorFrameType = a.ReadVarInt();
 			long length = a.ReadVarInt();
 			if (length < 0 || length > a.GetRemaining()) throw new ApiException(-1, "Failed to decode CONNECTION_CLOSE frame.");
-			C = a.ReadBytes((int)length);
+			Reason = a.ReadBytes((int)length);
 		}
 
 		public override void WriteTo(PacketBuffer2 a) {
 			a.WriteUInt8(frameType);
-			a.WriteVarInt(J);
+			a.WriteVarInt(ErrorCode);
 			if (frameType == 28) a.WriteVarInt(ErrorFrameType);
-			a.WriteBytesWithLength(C);
+			a.WriteBytesWithLength(Reason);
 		}
 
-		public override string ToString() { return "CONNECTION_CLOSE: (Error: " + J + ", Reason: " + g() + ")"; }
+		public override string ToString() { return "CONNECTION_CLOSE: (Error: " + ErrorCode + ", Reason: " + GetReason() + ")"; }
 	}
 
 	/// <summary>HANDSHAKE_DONE (server to client: the handshake is confirmed).</summary>

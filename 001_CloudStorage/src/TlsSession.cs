@@ -118,7 +118,7 @@ namespace CloudStorage {
 			transcript = new MemoryStream();
 			incoming = new MemoryStream();
 			// The limits given to the peer are the windows the connection's flow controllers start from.
-			parameters.f = connection.GetInitialMaxData();
+			parameters.MaxData = connection.GetInitialMaxData();
 			parameters.StreamData = connection.GetStreamWindow();
 			privateKey = new byte[32];
 			using (RandomNumberGenerator rng = RandomNumberGenerator.Create()) rng.GetBytes(privateKey);
