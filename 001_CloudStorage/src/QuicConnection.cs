@@ -265,7 +265,7 @@ namespace CloudStorage
 				request.Matches("SSLNegotiatedKeySize") || request.Matches("SSLNegotiatedKeyExchange") ||
 				request.Matches("SSLNegotiatedKeyExchangeSize")))
 			{
-				var info = tls != null ? tls.e() : null;
+				var info = tls != null ? tls.GetNegotiatedSettings() : null;
 				if (info == null) return "";
 				if (request.Matches("SSLNegotiatedCipherEncAlg") && info.ContainsKey("SSLNegotiatedCipher"))
 				{
@@ -302,13 +302,13 @@ namespace CloudStorage
 						if (!hasOneRttKeys)
 						{
 							int packetType = QuicPacket.v(reader);
-							if (packetType == 224 && !tls.J())
+							if (packetType == 224 && !tls.HasHandshakeKeys())
 							{
 								pendingHandshakePackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing handshake packet (" + data.Length + "bytes) for later decryption");
 								break;
 							}
-							if (packetType == 64 && !tls.S())
+							if (packetType == 64 && !tls.HasOneRttKeys())
 							{
 								pendingAppPackets.Add(StringUtil2.CopyAll(data));
 								LogDebug("Queueing app packet (" + data.Length + "bytes) for later decryption");
@@ -569,7 +569,7 @@ namespace CloudStorage
 				var originalId = connectionIds.GetOriginalId();
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
-				var expectedTag = tls.e(originalId, token);
+				var expectedTag = tls.CheckRetryIntegrity(originalId, token);
 				if (!ByteBuffer3.BytesEqual(tag, expectedTag))
 				{
 					OnRetryFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
@@ -678,7 +678,7 @@ namespace CloudStorage
 							else
 							{
 								var cryptoData = cryptoStream.b();
-								await tls.H(cryptoData);
+								await tls.ProcessHandshakeDataAsync(cryptoData);
 								// When the Initial crypto data has been consumed in full, the
 								// handshake keys are ready. Any Handshake packets queued earlier
 								// are then replayed.
@@ -1300,7 +1300,7 @@ namespace CloudStorage
 					ObjectList2 frames = new ObjectList2();
 					localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
 					LogVerbose("Transport Parameter: " + localParams);
-					byte[] clientHello = await tls.C(localParams);
+					byte[] clientHello = await tls.BuildClientHelloAsync(localParams);
 					CryptoFrame2 crypto = new CryptoFrame2(0L, clientHello);
 					frames.Add(crypto);
 					AckFrame2 ack = ackTracker.BuildAckFrameFor(0, true);
@@ -1314,7 +1314,7 @@ namespace CloudStorage
 					InitialPacket initial = BuildInitialPacket(frames);
 					// The built Initial is handed to TLS before sending, so later steps such as
 					// Retry verification see the packet that was actually sent.
-					tls.n(initial.e());
+					tls.SetInitialKeys(initial.e());
 					sentPackets.Add(initial);
 					break;
 				}
@@ -1517,7 +1517,7 @@ namespace CloudStorage
 
 		#region Properties
 		public bool IsConnected() { return connectionState == 4; }
-		public void LogHandshake(string message) { tls.b(message); }
+		public void LogHandshake(string message) { tls.Log(message); }
 		public int GetLocalStreamLimit() { return localParams.AckDelayExponent; }
 		public long GetStreamWindow() { return initialStreamWindow; }
 		public long GetMaxWindow() { return maxStreamWindow; }
@@ -1714,7 +1714,7 @@ namespace CloudStorage
 
 		public void ApplyPeerTransportParameters()
 		{
-			peerParams = tls.H();
+			peerParams = tls.GetPeerParameters();
 			LogVerbose("Transport Parameter (Peer): " + peerParams);
 			flowController.H(peerParams.MaxData);
 			// The idle timeout is the smaller of the two advertised values. For example, 30000
@@ -1832,7 +1832,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				tls.VD();
+				tls.Reset();
 			}
 			peerParams = null;
 			connectionIds = new ConnectionIdSource();

@@ -133,7 +133,7 @@ namespace CloudStorage
         }
         public void SetServerName(string serverName)
         {
-            this.tls.b(serverName);
+            this.tls.Log(serverName);
         }
         public int GetMaxPacketSize()
         {
@@ -309,7 +309,7 @@ namespace CloudStorage
                 {
                     System.Collections.Hashtable sessionInfo = null;
                     if (this.tls != null)
-                        sessionInfo = this.tls.e();
+                        sessionInfo = this.tls.GetNegotiatedSettings();
                     if (sessionInfo == null)
                         return "";
                     if (setting.Is("SSLNegotiatedCipherEncAlg") && sessionInfo.ContainsKey("SSLNegotiatedCipher"))
@@ -349,14 +349,14 @@ namespace CloudStorage
                             // Packets whose keys are not ready yet are saved whole and replayed by
                             // OnKeyAvailable. The queued copy is the entire datagram, not just the
                             // remaining bytes.
-                            if (packetType == 224 && !this.tls.J())
+                            if (packetType == 224 && !this.tls.HasHandshakeKeys())
                             {
                                 queuedHandshakePackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing handshake packet (" + datagram.Length + "bytes) for later decryption");
                                 break;
                             }
 
-                            if (packetType == 64 && !this.tls.S())
+                            if (packetType == 64 && !this.tls.HasOneRttKeys())
                             {
                                 queuedAppPackets.Add(ByteArrayHelper.CopyOf(datagram));
                                 LogDebug("Queueing app packet (" + datagram.Length + "bytes) for later decryption");
@@ -616,7 +616,7 @@ namespace CloudStorage
                 byte[] retryToken = retry.C();
                 byte[] integrityTag = retry.v();
                 byte[] originalConnectionId = connectionIds.GetOriginalId();
-                byte[] expectedTag = this.tls.e(originalConnectionId, retryToken);
+                byte[] expectedTag = this.tls.CheckRetryIntegrity(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
                 // connection id and the token. On mismatch the packet is ignored.
                 if (!ByteComparer.o(integrityTag, expectedTag))
@@ -728,7 +728,7 @@ namespace CloudStorage
                             else
                             {
                                 byte[] cryptoData = reassembler.b();
-                                this.tls.H(cryptoData).GetAwaiter().GetResult();
+                                this.tls.ProcessHandshakeDataAsync(cryptoData).GetAwaiter().GetResult();
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
                                 if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
@@ -1382,7 +1382,7 @@ namespace CloudStorage
                     ObjectList2 initialFrames = new ObjectList2();
                     localParams.InitialSourceConnectionId = connectionIds.GetLocalId();
                     LogVerbose("Transport Parameter: " + localParams);
-                    byte[] clientHello = this.tls.C(localParams).GetAwaiter().GetResult();
+                    byte[] clientHello = this.tls.BuildClientHelloAsync(localParams).GetAwaiter().GetResult();
                     CryptoFrame2 helloFrame = new CryptoFrame2(0, clientHello);
                     initialFrames.Add(helloFrame);
                     AckFrame2 initialAck = lossDetector.BuildAckFrameFor(0, true);
@@ -1397,7 +1397,7 @@ namespace CloudStorage
                     InitialPacket initialPacket = this.BuildInitialPacket(initialFrames);
                     // The encoded Initial packet is passed back into the TLS session before it is
                     // queued, so this ordering must stay ahead of sending.
-                    this.tls.n(initialPacket.e());
+                    this.tls.SetInitialKeys(initialPacket.e());
                     pendingPackets.Add(initialPacket);
                     return;
                 case 3:
@@ -1808,7 +1808,7 @@ namespace CloudStorage
         }
         public void ApplyPeerParams()
         {
-            peerParams = this.tls.H();
+            peerParams = this.tls.GetPeerParameters();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
             flowControl.H(peerParams.MaxData);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
@@ -1918,7 +1918,7 @@ namespace CloudStorage
             }
             else
             {
-                tls.VD();
+                tls.Reset();
             }
 
             peerParams = null;

@@ -341,7 +341,7 @@ namespace CloudStorage
 			{
 				return;
 			}
-			this.C.GetTls().v(n, true, this.spaces[n].LargestAcked);
+			this.C.GetTls().UpdateLargestPacketNumber(n, true, this.spaces[n].LargestAcked);
 			if (this.C.IsAppDataReady())
 			{
 				this.ptoCount = 0;
@@ -537,7 +537,7 @@ namespace CloudStorage
 
 		private bool HasHandshakeKeys()
 		{
-			return this.C.GetTls().x() != null || this.C.GetTls().I() != null;
+			return this.C.GetTls().GetHandshakeWriteKeys() != null || this.C.GetTls().GetHandshakeReadKeys() != null;
 		}
 
 		public bool HasAckElicitingInFlight()
@@ -794,7 +794,7 @@ namespace CloudStorage
 				return;
 			}
 			this.ackStates[a.uh()].OnPacketReceived(a);
-			this.W.GetTls().v(a.uh(), false, this.ackStates[a.uh()].largestReceivedPacket);
+			this.W.GetTls().UpdateLargestPacketNumber(a.uh(), false, this.ackStates[a.uh()].largestReceivedPacket);
 		}
 
 		public AckFrame2 BuildAckFrameFor(int a, bool c)

@@ -47,11 +47,11 @@ namespace CloudStorage {
 
 		public TlsSession(IQuicConnection connection) {
 			this.connection = connection;
-			VD();
+			Reset();
 		}
 
 		/// <summary>Forgets the keys and the handshake, for a new connection.</summary>
-		public void VD() {
+		public void Reset() {
 			writeKeys = new PacketKeys[3];
 			readKeys = new PacketKeys[3];
 			largestReceived = new long[] { -1, -1, -1 };
@@ -68,11 +68,11 @@ namespace CloudStorage {
 			finished = false;
 		}
 
-		public void b(string message) { connection.LogDebug("[TLS] " + message); }
+		public void Log(string message) { connection.LogDebug("[TLS] " + message); }
 
 		// ---- keys ----
 		/// <summary>The destination id of the client's Initial: the Initial keys come from it (RFC 9001 5.2).</summary>
-		public void n(byte[] destinationId) {
+		public void SetInitialKeys(byte[] destinationId) {
 			if (initialDestination != null && ByteBuffer3.BytesEqual(initialDestination, destinationId)) return;
 			initialDestination = destinationId;
 			byte[] initialSecret = CipherSuiteNames.l(Hash, InitialSalt, destinationId);
@@ -83,15 +83,15 @@ namespace CloudStorage {
 		public PacketKeys GetWriteKeys(int space) { return writeKeys[space]; }
 		public PacketKeys GetReadKeys(int space) { return readKeys[space]; }
 		/// <summary>The Handshake keys (null until the ServerHello).</summary>
-		public PacketKeys x() { return writeKeys[1]; }
-		public PacketKeys I() { return readKeys[1]; }
+		public PacketKeys GetHandshakeWriteKeys() { return writeKeys[1]; }
+		public PacketKeys GetHandshakeReadKeys() { return readKeys[1]; }
 		/// <summary>True once Handshake packets can be decrypted.</summary>
-		public bool J() { return readKeys[1] != null; }
+		public bool HasHandshakeKeys() { return readKeys[1] != null; }
 		/// <summary>True once 1-RTT packets can be decrypted.</summary>
-		public bool S() { return readKeys[2] != null; }
+		public bool HasOneRttKeys() { return readKeys[2] != null; }
 
 		/// <summary>The largest packet number received (sent false) or acknowledged by the peer (sent true) in a space.</summary>
-		public void v(int space, bool sent, long number) {
+		public void UpdateLargestPacketNumber(int space, bool sent, long number) {
 			if (space < 0) return;
 			long[] target = sent ? largestAcked : largestReceived;
 			if (number > target[space]) target[space] = number;
@@ -104,7 +104,7 @@ namespace CloudStorage {
 
 		/// <summary>The Retry integrity tag (RFC 9001 5.8) of the last Retry, for the original destination id;
 		/// the Retry's token goes into the later Initials.</summary>
-		public byte[] e(byte[] originalId, byte[] token) {
+		public byte[] CheckRetryIntegrity(byte[] originalId, byte[] token) {
 			if (lastRetry == null) return CharsetHolder.Empty;
 			byte[] pseudo = Asn1Node.Concat(new byte[] { (byte)originalId.Length }, originalId, lastRetry.Pseudo);
 			byte[] tag = new GcmCipher(RetryKey).Encrypt(RetryNonce, pseudo, CharsetHolder.Empty);
@@ -114,7 +114,7 @@ namespace CloudStorage {
 
 		// ---- handshake ----
 		/// <summary>The ClientHello with the transport parameters: it starts the transcript (again after a Retry).</summary>
-		public Task<byte[]> C(TransportParameters parameters) {
+		public Task<byte[]> BuildClientHelloAsync(TransportParameters parameters) {
 			transcript = new MemoryStream();
 			incoming = new MemoryStream();
 			// The limits given to the peer are the windows the connection's flow controllers start from.
@@ -147,12 +147,12 @@ namespace CloudStorage {
 			byte[] body = Asn1Node.Concat(new byte[] { 3, 3 }, random, new byte[] { 0 }, U16(2), U16(0x1301), new byte[] { 1, 0 }, U16(ext.Length), ext);
 			byte[] message = Message(1, body);
 			transcript.Write(message, 0, message.Length);
-			b("ClientHello sent");
+			Log("ClientHello sent");
 			return Task.FromResult(message);
 		}
 
 		/// <summary>Takes the server's handshake bytes of a CRYPTO stream and handles each whole message.</summary>
-		public async Task H(byte[] data) {
+		public async Task ProcessHandshakeDataAsync(byte[] data) {
 			incoming.Write(data, 0, data.Length);
 			while (true) {
 				byte[] buffered = incoming.ToArray();
@@ -173,7 +173,7 @@ namespace CloudStorage {
 					ReadServerHello(body);
 					transcript.Write(message, 0, message.Length);
 					DeriveHandshakeKeys();
-					b("ServerHello received, Handshake keys ready");
+					Log("ServerHello received, Handshake keys ready");
 					break;
 				case 8:
 					ReadEncryptedExtensions(body);
@@ -257,16 +257,16 @@ namespace CloudStorage {
 			writeKeys[2] = new PacketKeys(Hash, clientApp, KeyLength);
 			readKeys[2] = new PacketKeys(Hash, serverApp, KeyLength);
 			finished = true;
-			b("Server Finished verified, 1-RTT keys ready");
+			Log("Server Finished verified, 1-RTT keys ready");
 			await connection.SendClientHelloAsync(clientFinished);
 			await connection.FinishHandshakeAsync();
 		}
 
 		/// <summary>The server's transport parameters.</summary>
-		public TransportParameters H() { return peerParameters; }
+		public TransportParameters GetPeerParameters() { return peerParameters; }
 
 		/// <summary>The SSLNegotiated* settings (empty before the handshake ends).</summary>
-		public Hashtable e() {
+		public Hashtable GetNegotiatedSettings() {
 			Hashtable info = new Hashtable();
 			if (!finished) return info;
 			info["SSLNegotiatedVersion"] = "TLS1.3";

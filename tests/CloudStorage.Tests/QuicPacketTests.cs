@@ -11,7 +11,7 @@ namespace CloudStorage.Tests {
     static TlsSession NewSession() {
       QuicConnection connection = new QuicConnection(null, null, null);
       TlsSession tls = connection.GetTls();
-      tls.n(Dcid);
+      tls.SetInitialKeys(Dcid);
       return tls;
     }
 
