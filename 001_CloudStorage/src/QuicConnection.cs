@@ -301,7 +301,7 @@ namespace CloudStorage
 						// once the matching keys arrive.
 						if (!hasOneRttKeys)
 						{
-							int packetType = QuicPacket.v(reader);
+							int packetType = QuicPacket.PeekType(reader);
 							if (packetType == 224 && !tls.HasHandshakeKeys())
 							{
 								pendingHandshakePackets.Add(StringUtil2.CopyAll(data));
@@ -319,7 +319,7 @@ namespace CloudStorage
 						QuicPacket packet = null;
 						try
 						{
-							packet = QuicPacket.p(reader, tls);
+							packet = QuicPacket.ReadProtected(reader, tls);
 						}
 						catch (Exception ex)
 						{
@@ -538,7 +538,7 @@ namespace CloudStorage
 			{
 				// An Initial packet with no frames, or one that arrives after the Initial keys are
 				// discarded, is dropped before any state changes.
-				if (packet.D() == 0)
+				if (packet.GetFrameCount() == 0)
 				{
 					LogVerbose("Receive Initial packet without any frames, drop it");
 					return;
@@ -550,7 +550,7 @@ namespace CloudStorage
 				}
 				// The server's source connection id from its Initial becomes the destination id
 				// for later packets.
-				connectionIds.SetRemoteId(((InitialPacket)packet).v());
+				connectionIds.SetRemoteId(((InitialPacket)packet).GetSourceConnectionId());
 			}
 			else if (packet is RetryPacket)
 			{
@@ -563,9 +563,9 @@ namespace CloudStorage
 					return;
 				}
 				packetNumbers = new SendManager(this);
-				connectionIds.SetRemoteId(((LongHeaderPacket)retry).v());
-				var token = retry.C();
-				var tag = retry.v();
+				connectionIds.SetRemoteId(((LongHeaderPacket)retry).GetSourceConnectionId());
+				var token = retry.GetToken();
+				var tag = retry.GetTag();
 				var originalId = connectionIds.GetOriginalId();
 				// The integrity tag is recomputed from the original destination id and the token.
 				// The Retry is ignored unless the tags match byte for byte.
@@ -575,7 +575,7 @@ namespace CloudStorage
 					OnRetryFailure("Failed to verify RETRY INTEGRITY TAG. Abort the connection.");
 					return;
 				}
-				version = retry.l();
+				version = retry.GetVersion();
 				connectionState = 2;
 				// The ClientHello is rebuilt and sent again, now carrying the Retry's version and
 				// the new connection ids.
@@ -597,7 +597,7 @@ namespace CloudStorage
 				throw new ApiException(1999, "Unsupported QUIC version");
 			}
 
-			ObjectList2 frames = packet.x();
+			ObjectList2 frames = packet.GetFrames();
 			for (int index = 0; index < frames.Count; index++)
 			{
 				Frame2 frame = (Frame2)frames[index];
@@ -609,8 +609,8 @@ namespace CloudStorage
 					case 2:
 						// An ACK arriving in space 1 (Handshake) marks the handshake as
 						// acknowledged, which makes IsAppDataReady true before 1-RTT keys exist.
-						if (packet.uh() == 1) handshakeAcked = true;
-						packetNumbers.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
+						if (packet.GetPacketNumberSpace() == 1) handshakeAcked = true;
+						packetNumbers.OnAckFrameReceived(packet.GetPacketNumberSpace(), (AckFrame2)frame, MonotonicClock.NowMilliseconds());
 						break;
 					case 3:
 						ReportError(1999, "Receive unsupported frame: ACK_ECN");
@@ -666,7 +666,7 @@ namespace CloudStorage
 							CryptoStream cryptoStream = packet is InitialPacket ? initialCrypto : handshakeCrypto;
 							// H returns -1 for data already consumed and 1 for data beyond a gap.
 							// Only a contiguous frame advances the TLS handshake.
-							int result = cryptoStream.H(crypto.Offset, crypto.Data);
+							int result = cryptoStream.Receive(crypto.Offset, crypto.Data);
 							if (result == -1)
 							{
 								LogVerbose("Duplicated Crypto frame: " + crypto);
@@ -677,12 +677,12 @@ namespace CloudStorage
 							}
 							else
 							{
-								var cryptoData = cryptoStream.b();
+								var cryptoData = cryptoStream.ReadAvailable();
 								await tls.ProcessHandshakeDataAsync(cryptoData);
 								// When the Initial crypto data has been consumed in full, the
 								// handshake keys are ready. Any Handshake packets queued earlier
 								// are then replayed.
-								if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
+								if (packet is InitialPacket && initialCrypto.GetDeliveredLength() == cryptoData.Length)
 								{
 									await DecryptPendingAsync(1);
 								}
@@ -1085,7 +1085,7 @@ namespace CloudStorage
 				SentPacketInfo unacked = packetNumbers.TakeFirstAckElicitingPacket(space);
 				if (unacked == null) return false;
 				index = sentPackets.Count;
-				ObjectList2 frames = unacked.v().x();
+				ObjectList2 frames = unacked.GetPacket().GetFrames();
 				for (int i = frames.Count - 1; i >= 0; i--)
 				{
 					if (frames[i] is AckFrame2)
@@ -1099,7 +1099,7 @@ namespace CloudStorage
 				else resent = BuildInitialPacket(frames);
 				if (ShouldLogLoss())
 				{
-					LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.v());
+					LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.GetPacket());
 				}
 				sentPackets.Add(resent);
 			}
@@ -1314,7 +1314,7 @@ namespace CloudStorage
 					InitialPacket initial = BuildInitialPacket(frames);
 					// The built Initial is handed to TLS before sending, so later steps such as
 					// Retry verification see the packet that was actually sent.
-					tls.SetInitialKeys(initial.e());
+					tls.SetInitialKeys(initial.GetDestinationConnectionId());
 					sentPackets.Add(initial);
 					break;
 				}
@@ -1338,9 +1338,9 @@ namespace CloudStorage
 				case 4:
 				{
 					OneRttPacket packet = new OneRttPacket();
-					packet.x(connectionIds.GetRemoteId());
-					packet.C(packetNumbers.bytesInFlight++);
-					packet.x(connectionIds.GetRemoteId());
+					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+					packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+					packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 					await TransmitPacketAsync(packet);
 					break;
 				}
@@ -1352,7 +1352,7 @@ namespace CloudStorage
 			try
 			{
 				packetWriter.ResetBuffer();
-				packet.Ad(packetWriter, tls);
+				packet.WriteProtected(packetWriter, tls);
 				packetNumbers.OnPacketReceived(packet);
 				if (GetLogLevel() >= 2)
 				{
@@ -1397,7 +1397,7 @@ namespace CloudStorage
 
 				// Only the first ack-eliciting packet sent after a receive restarts the idle
 				// period. Clearing the marker keeps later sends from extending it.
-				if (lastAckElicitingTicks > 0L && packet.b())
+				if (lastAckElicitingTicks > 0L && packet.IsAckEliciting())
 				{
 					lastActivity = MonotonicClock.NowMilliseconds();
 					lastAckElicitingTicks = 0L;
@@ -1451,15 +1451,15 @@ namespace CloudStorage
 		private InitialPacket BuildInitialPacket(ObjectList2 frames)
 		{
 			InitialPacket packet = new InitialPacket();
-			packet.J(sendSequence);
-			((LongHeaderPacket)packet).C(connectionIds.GetLocalId());
-			packet.q(connectionIds.GetRemoteId());
-			((QuicPacket)packet).C(packetNumbers.totalSent++);
-			packet.C(version);
+			packet.SetVersion(sendSequence);
+			((LongHeaderPacket)packet).SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			((QuicPacket)packet).SetPacketNumber(packetNumbers.totalSent++);
+			packet.SetRetryVersion(version);
 			for (int i = 0; i < frames.Count; i++)
 			{
 				Frame2 frame = (Frame2)frames[i];
-				packet.l(frame);
+				packet.AddFrame(frame);
 			}
 			return packet;
 		}
@@ -1474,16 +1474,16 @@ namespace CloudStorage
 		private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
 		{
 			HandshakePacket packet = new HandshakePacket();
-			packet.J(sendSequence);
-			packet.C(connectionIds.GetLocalId());
-			packet.q(connectionIds.GetRemoteId());
-			((QuicPacket)packet).C(packetNumbers.totalAcked++);
-			packet.C(connectionIds.GetLocalId());
-			packet.q(connectionIds.GetRemoteId());
+			packet.SetVersion(sendSequence);
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			((QuicPacket)packet).SetPacketNumber(packetNumbers.totalAcked++);
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
 				Frame2 frame = (Frame2)frames[i];
-				packet.l(frame);
+				packet.AddFrame(frame);
 			}
 			return packet;
 		}
@@ -1504,12 +1504,12 @@ namespace CloudStorage
 				frames.Add(ack);
 			}
 			OneRttPacket packet = new OneRttPacket();
-			packet.x(connectionIds.GetRemoteId());
-			packet.C(packetNumbers.bytesInFlight++);
-			packet.x(connectionIds.GetRemoteId());
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+			packet.SetPacketNumber(packetNumbers.bytesInFlight++);
+			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
 			{
-				packet.l((Frame2)frames[i]);
+				packet.AddFrame((Frame2)frames[i]);
 			}
 			return packet;
 		}
@@ -1554,7 +1554,7 @@ namespace CloudStorage
 		#region Recovery Methods
 		public void OnPacketAcked(SentPacketInfo info)
 		{
-			lossDetector.J(info.m);
+			lossDetector.J(info.size);
 		}
 
 		public void ProcessAckedPackets(ObjectList2 ackedPackets)
@@ -1563,10 +1563,10 @@ namespace CloudStorage
 			for (int i = 0; i < ackedPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)ackedPackets[i];
-				QuicPacket packet = info.v();
+				QuicPacket packet = info.GetPacket();
 				if (packet is OneRttPacket)
 				{
-					ObjectList2 frames = packet.x();
+					ObjectList2 frames = packet.GetFrames();
 					for (int j = 0; j < frames.Count; j++)
 					{
 						Frame2 frame = (Frame2)frames[j];
@@ -1585,7 +1585,7 @@ namespace CloudStorage
 						}
 						else if (frame is AckFrame2)
 						{
-							ackTracker.LogAckFrame(packet.uh(), (AckFrame2)frame);
+							ackTracker.LogAckFrame(packet.GetPacketNumberSpace(), (AckFrame2)frame);
 						}
 					}
 				}
@@ -1600,23 +1600,23 @@ namespace CloudStorage
 			for (int i = 0; i < lostPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)lostPackets[i];
-				QuicPacket packet = info.v();
-				long oldNumber = packet.r();
+				QuicPacket packet = info.GetPacket();
+				long oldNumber = packet.GetPacketNumber();
 				if (packet is InitialPacket)
 				{
-					packet.C(packetNumbers.totalSent++);
+					packet.SetPacketNumber(packetNumbers.totalSent++);
 					sentPackets.Add(packet);
-					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.r() + ")");
+					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
 				else if (packet is HandshakePacket)
 				{
-					packet.C(packetNumbers.totalAcked++);
+					packet.SetPacketNumber(packetNumbers.totalAcked++);
 					sentPackets.Add(packet);
-					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.r() + ")");
+					LogVerbose("Retransmit packet: OldPkNum(" + oldNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
 				}
 				else if (packet is OneRttPacket)
 				{
-					ObjectList2 frames = packet.x();
+					ObjectList2 frames = packet.GetFrames();
 					for (int j = 0; j < frames.Count; j++)
 					{
 						Frame2 frame = (Frame2)frames[j];
@@ -1642,7 +1642,7 @@ namespace CloudStorage
 				}
 				else
 				{
-					ReportError(-1, "Unhandled loss packet for: " + packet.K());
+					ReportError(-1, "Unhandled loss packet for: " + packet.GetTypeName());
 				}
 			}
 		}
@@ -1682,7 +1682,7 @@ namespace CloudStorage
 			for (int i = sentPackets.Count - 1; i >= 0; i--)
 			{
 				QuicPacket packet = (QuicPacket)sentPackets[i];
-				if (packet.uh() == space) sentPackets.RemoveAt(i);
+				if (packet.GetPacketNumberSpace() == space) sentPackets.RemoveAt(i);
 			}
 
 			if (space == 0)

@@ -345,7 +345,7 @@ namespace CloudStorage
                         QuicPacket packet;
                         if (!this.handshakeDone)
                         {
-                            int packetType = QuicPacket.v(buffer);
+                            int packetType = QuicPacket.PeekType(buffer);
                             // Packets whose keys are not ready yet are saved whole and replayed by
                             // OnKeyAvailable. The queued copy is the entire datagram, not just the
                             // remaining bytes.
@@ -367,7 +367,7 @@ namespace CloudStorage
                         packet = null;
                         try
                         {
-                            packet = QuicPacket.p(buffer, this.tls);
+                            packet = QuicPacket.ReadProtected(buffer, this.tls);
                         }
                         catch (System.Exception parseError)
                         {
@@ -581,7 +581,7 @@ namespace CloudStorage
 
             if (packet is InitialPacket)
             {
-                if (packet.D() == 0)
+                if (packet.GetFrameCount() == 0)
                 {
                     LogVerbose("Receive Initial packet without any frames, drop it");
                     return;
@@ -596,7 +596,7 @@ namespace CloudStorage
                 InitialPacket initial = (InitialPacket)packet;
 
                 // The connection id from the peer's Initial is recorded before frame processing.
-                connectionIds.SetRemoteId(initial.v());
+                connectionIds.SetRemoteId(initial.GetSourceConnectionId());
             }
             else if (packet is RetryPacket)
             {
@@ -611,10 +611,10 @@ namespace CloudStorage
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
                 ackTracker = new SendManager(this);
-                connectionIds.SetRemoteId(((LongHeaderPacket)retry).v());
+                connectionIds.SetRemoteId(((LongHeaderPacket)retry).GetSourceConnectionId());
 
-                byte[] retryToken = retry.C();
-                byte[] integrityTag = retry.v();
+                byte[] retryToken = retry.GetToken();
+                byte[] integrityTag = retry.GetTag();
                 byte[] originalConnectionId = connectionIds.GetOriginalId();
                 byte[] expectedTag = this.tls.CheckRetryIntegrity(originalConnectionId, retryToken);
                 // The Retry integrity tag is checked against one computed from the original
@@ -626,7 +626,7 @@ namespace CloudStorage
                 }
 
                 // After a valid Retry, the new destination id is used and the Initial is resent.
-                version = retry.l();
+                version = retry.GetVersion();
                 state = 2;
                 SendHandshakeData(null);
                 return;
@@ -647,7 +647,7 @@ namespace CloudStorage
                 throw new ServiceException(1999, "Unsupported QUIC version");
             }
 
-            ObjectList2 frames = packet.x();
+            ObjectList2 frames = packet.GetFrames();
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
@@ -661,12 +661,12 @@ namespace CloudStorage
                     case 2:
                         // An ACK carried in a Handshake-level packet (level 1) marks the handshake
                         // as acknowledged, which IsReadyForData checks.
-                        if (packet.uh() == 1)
+                        if (packet.GetPacketNumberSpace() == 1)
                         {
                             handshakeAcked = true;
                         }
 
-                        ackTracker.OnAckFrameReceived(packet.uh(), (AckFrame2)frame, ArrayUtil.NowMilliseconds());
+                        ackTracker.OnAckFrameReceived(packet.GetPacketNumberSpace(), (AckFrame2)frame, ArrayUtil.NowMilliseconds());
                         break;
                     case 3:
                         RaiseError(1999, "Receive unsupported frame: ACK_ECN");
@@ -716,7 +716,7 @@ namespace CloudStorage
                             CryptoStream reassembler = (packet is InitialPacket ? initialCrypto : handshakeCrypto);
                             // Crypto reassembly returns -1 for a duplicate and 1 for a gap.
                             // Otherwise contiguous bytes are handed to TLS.
-                            int result = reassembler.H(cryptoFrame.Offset, cryptoFrame.Data);
+                            int result = reassembler.Receive(cryptoFrame.Offset, cryptoFrame.Data);
                             if (result == -1)
                             {
                                 LogVerbose("Duplicated Crypto frame: " + cryptoFrame);
@@ -727,11 +727,11 @@ namespace CloudStorage
                             }
                             else
                             {
-                                byte[] cryptoData = reassembler.b();
+                                byte[] cryptoData = reassembler.ReadAvailable();
                                 this.tls.ProcessHandshakeDataAsync(cryptoData).GetAwaiter().GetResult();
                                 // The handshake key is reported available once the whole Initial
                                 // crypto stream has been consumed.
-                                if (packet is InitialPacket && initialCrypto.U() == cryptoData.Length)
+                                if (packet is InitialPacket && initialCrypto.GetDeliveredLength() == cryptoData.Length)
                                     OnKeyAvailable(1);
                                 // Peer transport parameters are applied after Handshake crypto
                                 // data reaches TLS.
@@ -1142,7 +1142,7 @@ namespace CloudStorage
                 if (unacked == null)
                     return false;
                 index = pendingPackets.Count;
-                ObjectList2 frames = unacked.v().x();
+                ObjectList2 frames = unacked.GetPacket().GetFrames();
                 QuicPacket resent;
                 for (int k = frames.Count - 1; !(k < 0); k--)
                 {
@@ -1159,7 +1159,7 @@ namespace CloudStorage
                     resent = this.BuildInitialPacket(frames);
                 if (IsLossLogEnabled())
                 {
-                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.v());
+                    LogDebug("PTO timeout during handshake, resent an unacked packet: " + unacked.GetPacket());
                 }
 
                 pendingPackets.Add(resent);
@@ -1397,7 +1397,7 @@ namespace CloudStorage
                     InitialPacket initialPacket = this.BuildInitialPacket(initialFrames);
                     // The encoded Initial packet is passed back into the TLS session before it is
                     // queued, so this ordering must stay ahead of sending.
-                    this.tls.SetInitialKeys(initialPacket.e());
+                    this.tls.SetInitialKeys(initialPacket.GetDestinationConnectionId());
                     pendingPackets.Add(initialPacket);
                     return;
                 case 3:
@@ -1420,9 +1420,9 @@ namespace CloudStorage
                     return;
                 case 4:
                     OneRttPacket appPacket = new OneRttPacket();
-                    appPacket.x(connectionIds.GetRemoteId());
-                    appPacket.C(ackTracker.bytesInFlight++);
-                    appPacket.x(connectionIds.GetRemoteId());
+                    appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
+                    appPacket.SetPacketNumber(ackTracker.bytesInFlight++);
+                    appPacket.SetDestinationConnectionId(connectionIds.GetRemoteId());
                     packet = appPacket;
                     break;
                 default:
@@ -1436,7 +1436,7 @@ namespace CloudStorage
             try
             {
                 sendBuffer.ResetBuffer();
-                packet.Ad(sendBuffer, this.tls);
+                packet.WriteProtected(sendBuffer, this.tls);
                 ackTracker.OnPacketReceived(packet);
                 if (!(VX() < 2))
                 {
@@ -1480,7 +1480,7 @@ namespace CloudStorage
 
                 // The first ack-eliciting send after a receive also refreshes the activity time.
                 // lastSendTick is then cleared so later sends do not.
-                if (lastSendTick > 0 && packet.b())
+                if (lastSendTick > 0 && packet.IsAckEliciting())
                 {
                     this.lastActivityTick = ArrayUtil.NowMilliseconds();
                     lastSendTick = 0;
@@ -1541,15 +1541,15 @@ namespace CloudStorage
         private InitialPacket BuildInitialPacket(ObjectList2 frames)
         {
             InitialPacket packet = new InitialPacket();
-            packet.J(initialPacketNumber);
-            packet.C(connectionIds.GetLocalId());
-            packet.q(connectionIds.GetRemoteId());
-            ((QuicPacket)packet).C(ackTracker.totalSent++);
-            packet.C(version);
+            packet.SetVersion(initialPacketNumber);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            ((QuicPacket)packet).SetPacketNumber(ackTracker.totalSent++);
+            packet.SetRetryVersion(version);
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
-                packet.l(frame);
+                packet.AddFrame(frame);
             }
 
             return packet;
@@ -1563,16 +1563,16 @@ namespace CloudStorage
         private HandshakePacket BuildHandshakePacket(ObjectList2 frames)
         {
             HandshakePacket packet = new HandshakePacket();
-            packet.J(initialPacketNumber);
-            packet.C(connectionIds.GetLocalId());
-            packet.q(connectionIds.GetRemoteId());
-            ((QuicPacket)packet).C(ackTracker.totalAcked++);
-            packet.C(connectionIds.GetLocalId());
-            packet.q(connectionIds.GetRemoteId());
+            packet.SetVersion(initialPacketNumber);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            ((QuicPacket)packet).SetPacketNumber(ackTracker.totalAcked++);
+            packet.SetSourceConnectionId(connectionIds.GetLocalId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
                 Frame2 frame = (Frame2)frames[index];
-                packet.l(frame);
+                packet.AddFrame(frame);
             }
 
             return packet;
@@ -1592,12 +1592,12 @@ namespace CloudStorage
             }
 
             OneRttPacket packet = new OneRttPacket();
-            packet.x(connectionIds.GetRemoteId());
-            packet.C(ackTracker.bytesInFlight++);
-            packet.x(connectionIds.GetRemoteId());
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
+            packet.SetPacketNumber(ackTracker.bytesInFlight++);
+            packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
             {
-                packet.l((Frame2)frames[index]);
+                packet.AddFrame((Frame2)frames[index]);
             }
 
             return packet;
@@ -1645,7 +1645,7 @@ namespace CloudStorage
         }
         public void OnPacketSent(SentPacketInfo sentPacket)
         {
-            congestion.J(sentPacket.m);
+            congestion.J(sentPacket.size);
         }
         public void OnPacketsAcked(ObjectList2 ackedPackets)
         {
@@ -1653,10 +1653,10 @@ namespace CloudStorage
             for (int index = 0; index < ackedPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)ackedPackets[index];
-                QuicPacket packet = sentPacket.v();
+                QuicPacket packet = sentPacket.GetPacket();
                 if (packet is OneRttPacket)
                 {
-                    ObjectList2 frames = packet.x();
+                    ObjectList2 frames = packet.GetFrames();
                     for (int k = 0; k < frames.Count; k++)
                     {
                         Frame2 frame = (Frame2)frames[k];
@@ -1675,7 +1675,7 @@ namespace CloudStorage
                         }
                         else if (frame is AckFrame2)
                         {
-                            lossDetector.LogAckFrame(packet.uh(), (AckFrame2)frame);
+                            lossDetector.LogAckFrame(packet.GetPacketNumberSpace(), (AckFrame2)frame);
                         }
                     }
                 }
@@ -1687,26 +1687,26 @@ namespace CloudStorage
             for (int index = 0; index < lostPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)lostPackets[index];
-                QuicPacket packet = sentPacket.v();
-                long oldPacketNumber = packet.r();
+                QuicPacket packet = sentPacket.GetPacket();
+                long oldPacketNumber = packet.GetPacketNumber();
                 if (packet is InitialPacket)
                 {
                     // Lost Initial and Handshake packets are requeued whole under a fresh packet
                     // number from their own space. Lost app packets are split up: stream data is
                     // rescheduled and every other frame is queued again.
-                    packet.C(ackTracker.totalSent++);
+                    packet.SetPacketNumber(ackTracker.totalSent++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }
                 else if (packet is HandshakePacket)
                 {
-                    packet.C(ackTracker.totalAcked++);
+                    packet.SetPacketNumber(ackTracker.totalAcked++);
                     pendingPackets.Add(packet);
-                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.r() + ")");
+                    LogVerbose("Retransmit packet: OldPkNum(" + oldPacketNumber + "), NewPkNum(" + packet.GetPacketNumber() + ")");
                 }
                 else if (packet is OneRttPacket)
                 {
-                    ObjectList2 frames = packet.x();
+                    ObjectList2 frames = packet.GetFrames();
                     for (int k = 0; k < frames.Count; k++)
                     {
                         Frame2 frame = (Frame2)frames[k];
@@ -1733,7 +1733,7 @@ namespace CloudStorage
                 }
                 else
                 {
-                    RaiseError(-1, "Unhandled loss packet for: " + packet.K());
+                    RaiseError(-1, "Unhandled loss packet for: " + packet.GetTypeName());
                 }
             }
         }
@@ -1775,7 +1775,7 @@ namespace CloudStorage
             for (int index = pendingPackets.Count - 1; !(index < 0); index--)
             {
                 QuicPacket packet = (QuicPacket)pendingPackets[index];
-                if (packet.uh() == level)
+                if (packet.GetPacketNumberSpace() == level)
                     pendingPackets.RemoveAt(index);
             }
 

@@ -17,26 +17,26 @@ namespace CloudStorage {
 		protected internal int encodedLength;
 
 		/// <summary>Sets the packet number (a resent packet gets a new one).</summary>
-		public void C(long number) { packetNumber = number; }
-		public long r() { return packetNumber; }
-		public ObjectList2 x() { return frames; }
-		public void l(Frame2 frame) { frames.Add(frame); }
-		public int D() { return frames.Count; }
+		public void SetPacketNumber(long number) { packetNumber = number; }
+		public long GetPacketNumber() { return packetNumber; }
+		public ObjectList2 GetFrames() { return frames; }
+		public void AddFrame(Frame2 frame) { frames.Add(frame); }
+		public int GetFrameCount() { return frames.Count; }
 		public int GetEncodedLength() { return encodedLength; }
 		/// <summary>The packet number space: 0 Initial, 1 Handshake, 2 application data, -1 none.</summary>
-		public abstract int uh();
+		public abstract int GetPacketNumberSpace();
 		/// <summary>The name of the packet type.</summary>
-		public abstract string K();
+		public abstract string GetTypeName();
 
 		/// <summary>True when a frame asks for an acknowledgement.</summary>
-		public bool b() {
+		public bool IsAckEliciting() {
 			for (int i = 0; i < frames.Count; i++) if (((Frame2)frames[i]).IsAckEliciting()) return true;
 			return false;
 		}
 
 		/// <summary>True when the packet counts as in flight (ack-eliciting or padded).</summary>
-		public bool Y() {
-			if (b()) return true;
+		public bool IsInFlight() {
+			if (IsAckEliciting()) return true;
 			for (int i = 0; i < frames.Count; i++) if (frames[i] is PaddingFrame2) return true;
 			return false;
 		}
@@ -47,12 +47,12 @@ namespace CloudStorage {
 		protected abstract PacketKeys GetWriteKeys(TlsSession tls);
 
 		/// <summary>Writes the protected packet into output.</summary>
-		public virtual void Ad(PacketBuffer2 output, TlsSession tls) {
+		public virtual void WriteProtected(PacketBuffer2 output, TlsSession tls) {
 			PacketBuffer2 payload = new PacketBuffer2();
 			for (int i = 0; i < frames.Count; i++) ((Frame2)frames[i]).WriteTo(payload);
 			byte[] plain = payload.ToArray();
 			PacketKeys keys = GetWriteKeys(tls);
-			if (keys == null) throw new ApiException(-1, "No keys to protect the " + K() + " packet.");
+			if (keys == null) throw new ApiException(-1, "No keys to protect the " + GetTypeName() + " packet.");
 			int start = output.GetLength();
 			WriteHeader(output, tls, PacketNumberLength + plain.Length + 16);
 			int pnOffset = output.GetLength();
@@ -67,13 +67,13 @@ namespace CloudStorage {
 
 		/// <summary>The type of the next packet in reader, without reading it: its first byte, masked to the long
 		/// header type (0xC0 Initial, 0xD0 0-RTT, 0xE0 Handshake, 0xF0 Retry) or 0x40 for a short header.</summary>
-		public static int v(PacketBuffer2 reader) {
+		public static int PeekType(PacketBuffer2 reader) {
 			int first = reader.GetByteAt(reader.GetPosition());
 			return (first & 0x80) != 0 ? first & 0xF0 : 0x40;
 		}
 
 		/// <summary>Reads and unprotects the next packet of the datagram in reader.</summary>
-		public static QuicPacket p(PacketBuffer2 reader, TlsSession tls) {
+		public static QuicPacket ReadProtected(PacketBuffer2 reader, TlsSession tls) {
 			int start = reader.GetPosition();
 			int first = reader.ReadUInt8();
 			if ((first & 0x80) == 0) {
@@ -88,7 +88,7 @@ namespace CloudStorage {
 			if (version == 0) {
 				VersionNegotiationPacket negotiation = new VersionNegotiationPacket();
 				negotiation.destinationId = destination;
-				negotiation.C(source);
+				negotiation.SetSourceConnectionId(source);
 				while (reader.GetRemaining() >= 4) negotiation.Versions.Add((int)reader.ReadBigEndian(4));
 				return negotiation;
 			}
@@ -96,8 +96,8 @@ namespace CloudStorage {
 			if (type == 3) {
 				RetryPacket retry = new RetryPacket();
 				retry.destinationId = destination;
-				retry.C(source);
-				retry.J(version);
+				retry.SetSourceConnectionId(source);
+				retry.SetVersion(version);
 				byte[] rest = reader.ReadRest();
 				if (rest.Length < 16) throw new ApiException(-1, "Failed to decode RETRY packet.");
 				retry.Token = StringUtil2.Copy(rest, 0, rest.Length - 16);
@@ -111,25 +111,25 @@ namespace CloudStorage {
 			else if (type == 1) packet = new ZeroRttPacket();
 			else packet = new HandshakePacket();
 			packet.destinationId = destination;
-			packet.C(source);
-			packet.J(version);
+			packet.SetSourceConnectionId(source);
+			packet.SetVersion(version);
 			if (type == 0) ((InitialPacket)packet).Token = reader.ReadBytes((int)reader.ReadVarInt());
 			long length = reader.ReadVarInt();
 			if (length < 0 || length > reader.GetRemaining()) throw new ApiException(-1, "Failed to decode the packet length.");
-			packet.Open(reader, tls, start, reader.GetPosition() + (int)length, tls.GetReadKeys(packet.uh()));
+			packet.Open(reader, tls, start, reader.GetPosition() + (int)length, tls.GetReadKeys(packet.GetPacketNumberSpace()));
 			return packet;
 		}
 
 		/// <summary>Removes header protection, decrypts the payload that ends at end and reads its frames.</summary>
 		protected void Open(PacketBuffer2 reader, TlsSession tls, int start, int end, PacketKeys keys) {
-			if (keys == null) throw new ApiException(-1, "No keys to decrypt the " + K() + " packet.");
+			if (keys == null) throw new ApiException(-1, "No keys to decrypt the " + GetTypeName() + " packet.");
 			int pnOffset = reader.GetPosition();
-			if (end - pnOffset < 20) throw new ApiException(-1, "The " + K() + " packet is too short.");
+			if (end - pnOffset < 20) throw new ApiException(-1, "The " + GetTypeName() + " packet is too short.");
 			byte[] data = StringUtil2.Copy(reader.GetArray(), start, end - start);
 			int pnLength = keys.UnprotectHeader(data, 0, pnOffset - start);
 			long truncated = 0;
 			for (int i = 0; i < pnLength; i++) truncated = truncated << 8 | data[pnOffset - start + i];
-			packetNumber = DecodePacketNumber(tls.GetLargestReceived(uh()), truncated, pnLength * 8);
+			packetNumber = DecodePacketNumber(tls.GetLargestReceived(GetPacketNumberSpace()), truncated, pnLength * 8);
 			int headerLength = pnOffset - start + pnLength;
 			byte[] header = StringUtil2.Copy(data, 0, headerLength);
 			byte[] sealedData = StringUtil2.Copy(data, headerLength, data.Length - headerLength);
@@ -151,7 +151,7 @@ namespace CloudStorage {
 		}
 
 		public override string ToString() {
-			StringBuilder text = new StringBuilder(K() + " (PkNum: " + packetNumber + ", DCID: " + PacketHeaderFactory.o(destinationId) + ") [");
+			StringBuilder text = new StringBuilder(GetTypeName() + " (PkNum: " + packetNumber + ", DCID: " + PacketHeaderFactory.ToHex(destinationId) + ") [");
 			for (int i = 0; i < frames.Count; i++) text.Append((i > 0 ? ", " : "") + frames[i]);
 			return text.Append("]").ToString();
 		}
@@ -163,14 +163,14 @@ namespace CloudStorage {
 		protected byte[] sourceId = new byte[0];
 		protected abstract int TypeBits { get; }
 
-		public void J(long value) { version = (int)value; }
-		public int l() { return version; }
-		public void C(byte[] id) { sourceId = id ?? new byte[0]; }
-		public void q(byte[] id) { destinationId = id ?? new byte[0]; }
+		public void SetVersion(long value) { version = (int)value; }
+		public int GetVersion() { return version; }
+		public void SetSourceConnectionId(byte[] id) { sourceId = id ?? new byte[0]; }
+		public void SetDestinationConnectionId(byte[] id) { destinationId = id ?? new byte[0]; }
 		/// <summary>The source connection id.</summary>
-		public byte[] v() { return sourceId; }
+		public byte[] GetSourceConnectionId() { return sourceId; }
 		/// <summary>The destination connection id.</summary>
-		public byte[] e() { return destinationId; }
+		public byte[] GetDestinationConnectionId() { return destinationId; }
 
 		protected virtual void WriteToken(PacketBuffer2 output, TlsSession tls) { }
 
@@ -189,10 +189,10 @@ namespace CloudStorage {
 	internal sealed class InitialPacket : LongHeaderPacket {
 		public byte[] Token = new byte[0];
 		protected override int TypeBits { get { return 0; } }
-		public override int uh() { return 0; }
-		public override string K() { return "Initial"; }
+		public override int GetPacketNumberSpace() { return 0; }
+		public override string GetTypeName() { return "Initial"; }
 		/// <summary>The version (after a Retry, the Retry's).</summary>
-		public void C(int value) { version = value; }
+		public void SetRetryVersion(int value) { version = value; }
 		/// <summary>The token of the server's Retry goes in every later Initial.</summary>
 		protected override void WriteToken(PacketBuffer2 output, TlsSession tls) { output.WriteBytesWithLength(tls.GetRetryToken()); }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return tls.GetWriteKeys(0); }
@@ -200,16 +200,16 @@ namespace CloudStorage {
 
 	internal sealed class HandshakePacket : LongHeaderPacket {
 		protected override int TypeBits { get { return 2; } }
-		public override int uh() { return 1; }
-		public override string K() { return "Handshake"; }
+		public override int GetPacketNumberSpace() { return 1; }
+		public override string GetTypeName() { return "Handshake"; }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return tls.GetWriteKeys(1); }
 	}
 
 	/// <summary>0-RTT: this client sends none; a received one is read with the application keys.</summary>
 	internal sealed class ZeroRttPacket : LongHeaderPacket {
 		protected override int TypeBits { get { return 1; } }
-		public override int uh() { return 2; }
-		public override string K() { return "0-RTT"; }
+		public override int GetPacketNumberSpace() { return 2; }
+		public override string GetTypeName() { return "0-RTT"; }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return null; }
 	}
 
@@ -220,30 +220,30 @@ namespace CloudStorage {
 		/// <summary>The packet as received, without its tag (the end of the Retry pseudo-packet).</summary>
 		public byte[] Pseudo = new byte[0];
 		protected override int TypeBits { get { return 3; } }
-		public override int uh() { return -1; }
-		public override string K() { return "Retry"; }
-		public byte[] C() { return Token; }
-		public new byte[] v() { return Tag; }
+		public override int GetPacketNumberSpace() { return -1; }
+		public override string GetTypeName() { return "Retry"; }
+		public byte[] GetToken() { return Token; }
+		public new byte[] GetTag() { return Tag; }
 		public byte[] GetSourceId() { return sourceId; }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return null; }
-		public override void Ad(PacketBuffer2 output, TlsSession tls) { throw new ApiException(-1, "A client sends no Retry packet."); }
+		public override void WriteProtected(PacketBuffer2 output, TlsSession tls) { throw new ApiException(-1, "A client sends no Retry packet."); }
 	}
 
 	internal sealed class VersionNegotiationPacket : LongHeaderPacket {
 		public List<int> Versions = new List<int>();
 		protected override int TypeBits { get { return 0; } }
-		public override int uh() { return -1; }
-		public override string K() { return "VersionNegotiation"; }
+		public override int GetPacketNumberSpace() { return -1; }
+		public override string GetTypeName() { return "VersionNegotiation"; }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return null; }
-		public override void Ad(PacketBuffer2 output, TlsSession tls) { throw new ApiException(-1, "A client sends no Version Negotiation packet."); }
+		public override void WriteProtected(PacketBuffer2 output, TlsSession tls) { throw new ApiException(-1, "A client sends no Version Negotiation packet."); }
 	}
 
 	/// <summary>The short header packet of the application data space.</summary>
 	internal sealed class OneRttPacket : QuicPacket {
-		public override int uh() { return 2; }
-		public override string K() { return "1-RTT"; }
+		public override int GetPacketNumberSpace() { return 2; }
+		public override string GetTypeName() { return "1-RTT"; }
 		/// <summary>The destination connection id.</summary>
-		public void x(byte[] id) { destinationId = id ?? new byte[0]; }
+		public void SetDestinationConnectionId(byte[] id) { destinationId = id ?? new byte[0]; }
 		protected override void WriteHeader(PacketBuffer2 output, TlsSession tls, int payloadLength) {
 			output.WriteUInt8(0x40 | (PacketNumberLength - 1));
 			output.Write(destinationId);
@@ -313,7 +313,7 @@ namespace CloudStorage {
 
 	/// <summary>The text form of ids and tokens in the logs.</summary>
 	internal static class PacketHeaderFactory {
-		public static string o(byte[] data) {
+		public static string ToHex(byte[] data) {
 			if (data == null) return "";
 			StringBuilder text = new StringBuilder(data.Length * 2);
 			foreach (byte value in data) text.Append(value.ToString("x2"));
@@ -324,25 +324,25 @@ namespace CloudStorage {
 	/// <summary>A sent packet kept for loss detection: number (W), send time (l), size (m), ack-eliciting (x),
 	/// in flight (j).</summary>
 	internal sealed class SentPacketInfo {
-		internal long W;
-		internal long l;
-		internal int m;
-		internal bool x;
-		internal bool j;
+		internal long packetNumber;
+		internal long timeSent;
+		internal int size;
+		internal bool ackEliciting;
+		internal bool inFlight;
 		private readonly QuicPacket packet;
 
 		public SentPacketInfo(QuicPacket packet, long sentTime) {
 			this.packet = packet;
-			W = packet.r();
-			l = sentTime;
-			m = packet.GetEncodedLength();
-			x = packet.b();
-			j = packet.Y();
+			packetNumber = packet.GetPacketNumber();
+			timeSent = sentTime;
+			size = packet.GetEncodedLength();
+			ackEliciting = packet.IsAckEliciting();
+			inFlight = packet.IsInFlight();
 		}
 
-		public QuicPacket v() { return packet; }
+		public QuicPacket GetPacket() { return packet; }
 		/// <summary>True in the application data space, where the peer's ACK delay counts (RFC 9002 5.3).</summary>
-		public bool g() { return packet.uh() == 2; }
+		public bool IsApplicationData() { return packet.GetPacketNumberSpace() == 2; }
 	}
 
 	/// <summary>The CRYPTO data of one packet number space, reassembled in order.</summary>
@@ -353,7 +353,7 @@ namespace CloudStorage {
 
 		/// <summary>Takes a CRYPTO frame's data: -1 when all of it came before, 1 when it lies beyond a gap
 		/// (kept for later), 0 when it continues the stream (b() then gives the new bytes).</summary>
-		public int H(long offset, byte[] data) {
+		public int Receive(long offset, byte[] data) {
 			if (offset + data.Length <= delivered) return -1;
 			if (offset > delivered) {
 				pending[offset] = data;
@@ -381,14 +381,14 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The bytes that came in order since the last call.</summary>
-		public byte[] b() {
+		public byte[] ReadAvailable() {
 			byte[] data = ready.ToArray();
 			ready.SetLength(0);
 			return data;
 		}
 
 		/// <summary>The number of bytes delivered in order so far.</summary>
-		public long U() { return delivered; }
+		public long GetDeliveredLength() { return delivered; }
 
 		public void T() {
 			delivered = 0;

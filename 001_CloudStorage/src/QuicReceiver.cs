@@ -26,18 +26,18 @@ namespace CloudStorage
 
 		public void OnPacketSent(QuicPacket c)
 		{
-			long u = c.r();
+			long u = c.GetPacketNumber();
 			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.NowMilliseconds());
 			this.SentPackets.Insert(u, (object)p1);
 			if (u > this.LargestSent)
 			{
 				this.LargestSent = u;
 			}
-			if (p1.j)
+			if (p1.inFlight)
 			{
-				if (p1.x)
+				if (p1.ackEliciting)
 				{
-					this.LastAckElicitingSentTime = p1.l;
+					this.LastAckElicitingSentTime = p1.timeSent;
 				}
 				this.sendManager.C.OnPacketAcked(p1);
 			}
@@ -56,15 +56,15 @@ namespace CloudStorage
 				return false;
 			}
 			SentPacketInfo p1 = (SentPacketInfo)l1[l1.Count - 1];
-			if ((l1.Count > 0) && p1.W == p.GetLargestAcked() && this.HasAckEliciting(l1))
+			if ((l1.Count > 0) && p1.packetNumber == p.GetLargestAcked() && this.HasAckEliciting(l1))
 			{
 				int i = 0;
-				if (p1.g())
+				if (p1.IsApplicationData())
 				{
 					long s = AckFrame2.ScaleDelayFromWire((long)p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
 					i = (int)Math.Min(s, (long)this.sendManager.C.GetPeerParameters().MaxAckDelay);
 				}
-				this.sendManager.congestionController.e((int)(l - p1.l), i);
+				this.sendManager.congestionController.e((int)(l - p1.timeSent), i);
 				if (this.sendManager.C.ShouldLogRtt())
 				{
 					this.sendManager.C.LogDebug(this.sendManager.congestionController.ToString());
@@ -88,7 +88,7 @@ namespace CloudStorage
 			while (node != null)
 			{
 				SentPacketInfo pO1 = (SentPacketInfo)node.Value;
-				if (!pO1.x)
+				if (!pO1.ackEliciting)
 				{
 					node = node.Next;
 					continue;
@@ -119,11 +119,11 @@ namespace CloudStorage
 			{
 				long rangeStart = p.AckRanges[i];
 				long rangeEnd = p.AckRanges[i + 1];
-				if (pO1.W <= rangeEnd && !(pO1.W < rangeStart))
+				if (pO1.packetNumber <= rangeEnd && !(pO1.packetNumber < rangeStart))
 				{
 					KeyOrderedList.PacketNode first = node;
 					KeyOrderedList.PacketNode last = node;
-					while (node != null && !(pO1.W > rangeEnd))
+					while (node != null && !(pO1.packetNumber > rangeEnd))
 					{
 						this.ackedPackets.Add((object)pO1);
 						last = node;
@@ -136,13 +136,13 @@ namespace CloudStorage
 					this.SentPackets.RemoveRange(first, last);
 					i -= 2;
 				}
-				else if (pO1.W > rangeEnd)
+				else if (pO1.packetNumber > rangeEnd)
 				{
 					i -= 2;
 				}
 				else
 				{
-					while (node != null && pO1.W < rangeStart)
+					while (node != null && pO1.packetNumber < rangeStart)
 					{
 						node = node.Next;
 						if (node != null)
@@ -169,26 +169,26 @@ namespace CloudStorage
 				KeyOrderedList.PacketNode pO1 = node;
 				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
 				node = node.Next;
-				if (pV.W > this.LargestAcked)
+				if (pV.packetNumber > this.LargestAcked)
 				{
 					break;
 				}
-				if (!(pV.l > lossTime) || !(this.LargestAcked < pV.W + 3))
+				if (!(pV.timeSent > lossTime) || !(this.LargestAcked < pV.packetNumber + 3))
 				{
 					this.SentPackets.Remove(pO1);
 					this.lostPackets.Add((object)pV);
-					if (!(pV.l > lossTime))
+					if (!(pV.timeSent > lossTime))
 					{
 						if (this.sendManager.C.ShouldLogLoss())
 						{
-							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.W.ToString() + "), Reason: Time threshold exceed. SendTime(" + pV.l.ToString() + "), LossTime(" + lossTime.ToString() + ")");
+							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.packetNumber.ToString() + "), Reason: Time threshold exceed. SendTime(" + pV.timeSent.ToString() + "), LossTime(" + lossTime.ToString() + ")");
 						}
 					}
 					else
 					{
 						if (this.sendManager.C.ShouldLogLoss())
 						{
-							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.W.ToString() + "), Reason: Packet threshold exceed. CurrentAckedPacketNum(" + this.LargestAcked.ToString() + ")");
+							this.sendManager.LogSendManager("Packet lost detected: PktNum(" + pV.packetNumber.ToString() + "), Reason: Packet threshold exceed. CurrentAckedPacketNum(" + this.LargestAcked.ToString() + ")");
 						}
 					}
 				}
@@ -196,11 +196,11 @@ namespace CloudStorage
 				{
 					if (this.LossTime2 == 0)
 					{
-						this.LossTime2 = pV.l + timeThreshold;
+						this.LossTime2 = pV.timeSent + timeThreshold;
 					}
 					else
 					{
-						this.LossTime2 = Math.Min(this.LossTime2, pV.l + timeThreshold);
+						this.LossTime2 = Math.Min(this.LossTime2, pV.timeSent + timeThreshold);
 					}
 				}
 			}
@@ -222,7 +222,7 @@ namespace CloudStorage
 				KeyOrderedList.PacketNode pO1 = node;
 				node = node.Next;
 				SentPacketInfo pV = (SentPacketInfo)pO1.Value;
-				ObjectList2 x1 = pV.v().x();
+				ObjectList2 x1 = pV.GetPacket().GetFrames();
 				for (int i = 0; i < x1.Count; i++)
 				{
 					Frame2 pX1 = (Frame2)x1[i];
@@ -246,7 +246,7 @@ namespace CloudStorage
 			for (int i = 0; i < c.Count; i++)
 			{
 				SentPacketInfo p = (SentPacketInfo)c[i];
-				if (p.x)
+				if (p.ackEliciting)
 				{
 					return true;
 				}
@@ -281,7 +281,7 @@ namespace CloudStorage
 				{
 					c = c + ",";
 				}
-				c = c + p.W.ToString();
+				c = c + p.packetNumber.ToString();
 			}
 			return c;
 		}
@@ -323,12 +323,12 @@ namespace CloudStorage
 
 		public void OnPacketReceived(QuicPacket c)
 		{
-			if (!c.b() || c.uh() < 0)
+			if (!c.IsAckEliciting() || c.GetPacketNumberSpace() < 0)
 			{
 				return;
 			}
-			this.spaces[c.uh()].OnPacketSent(c);
-			if (c.Y())
+			this.spaces[c.GetPacketNumberSpace()].OnPacketSent(c);
+			if (c.IsInFlight())
 			{
 				this.UpdateLossDetectionTimer();
 			}
@@ -588,7 +588,7 @@ namespace CloudStorage
 
 		public void OnPacketReceived(QuicPacket a)
 		{
-			long packetNumber = a.r();
+			long packetNumber = a.GetPacketNumber();
 			if (packetNumber < this.ignoreBelow)
 			{
 				return;
@@ -600,7 +600,7 @@ namespace CloudStorage
 				this.largestReceivedTime = MonotonicClock.NowMilliseconds();
 			}
 			bool added = this.ackRanges.C(packetNumber);
-			bool h = a.b();
+			bool h = a.IsAckEliciting();
 			if ((added & h))
 			{
 				this.ackNeeded = true;
@@ -789,12 +789,12 @@ namespace CloudStorage
 
 		public void ReceivePacket(QuicPacket a)
 		{
-			if (a.uh() < 0)
+			if (a.GetPacketNumberSpace() < 0)
 			{
 				return;
 			}
-			this.ackStates[a.uh()].OnPacketReceived(a);
-			this.W.GetTls().UpdateLargestPacketNumber(a.uh(), false, this.ackStates[a.uh()].largestReceivedPacket);
+			this.ackStates[a.GetPacketNumberSpace()].OnPacketReceived(a);
+			this.W.GetTls().UpdateLargestPacketNumber(a.GetPacketNumberSpace(), false, this.ackStates[a.GetPacketNumberSpace()].largestReceivedPacket);
 		}
 
 		public AckFrame2 BuildAckFrameFor(int a, bool c)
@@ -1477,7 +1477,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "NEW_TOKEN: (TokenLen: " + this.Token.Length.ToString() + ", Token: " + PacketHeaderFactory.o(this.Token) + ")";
+			return "NEW_TOKEN: (TokenLen: " + this.Token.Length.ToString() + ", Token: " + PacketHeaderFactory.ToHex(this.Token) + ")";
 		}
 	}
 	internal sealed class StreamFrame2 : Frame2
@@ -1810,7 +1810,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "NEW_CONN_ID: (SeqNum: " + this.SequenceNumber.ToString() + ", RetirePriorTo: " + this.RetirePriorTo.ToString() + ", ConnId: " + PacketHeaderFactory.o(this.ConnectionId) + ")";
+			return "NEW_CONN_ID: (SeqNum: " + this.SequenceNumber.ToString() + ", RetirePriorTo: " + this.RetirePriorTo.ToString() + ", ConnId: " + PacketHeaderFactory.ToHex(this.ConnectionId) + ")";
 		}
 	}
 	internal sealed class RetireConnectionIdFrame : Frame2
@@ -1860,7 +1860,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "PATH_CHALLENGE: (Data: " + PacketHeaderFactory.o(this.Data) + ")";
+			return "PATH_CHALLENGE: (Data: " + PacketHeaderFactory.ToHex(this.Data) + ")";
 		}
 	}
 	internal sealed class PathResponseFrame : Frame2
@@ -1885,7 +1885,7 @@ namespace CloudStorage
 
 		public override string ToString()
 		{
-			return "PATH_RESPONSE: (Data: " + PacketHeaderFactory.o(this.Data) + ")";
+			return "PATH_RESPONSE: (Data: " + PacketHeaderFactory.ToHex(this.Data) + ")";
 		}
 	}
 }

@@ -117,11 +117,11 @@ namespace CloudStorage {
 		public void C(ObjectList2 acked) {
 			for (int i = 0; i < acked.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)acked[i];
-				if (!info.j) continue;
-				bytesInFlight = Math.Max(0, bytesInFlight - info.m);
-				if (info.l <= recoveryStart) continue;
-				if (congestionWindow < slowStartThreshold) congestionWindow += info.m;
-				else congestionWindow += MaxDatagramSize * info.m / congestionWindow;
+				if (!info.inFlight) continue;
+				bytesInFlight = Math.Max(0, bytesInFlight - info.size);
+				if (info.timeSent <= recoveryStart) continue;
+				if (congestionWindow < slowStartThreshold) congestionWindow += info.size;
+				else congestionWindow += MaxDatagramSize * info.size / congestionWindow;
 			}
 			Log("acked");
 		}
@@ -130,9 +130,9 @@ namespace CloudStorage {
 			long latest = 0;
 			for (int i = 0; i < lost.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)lost[i];
-				if (!info.j) continue;
-				bytesInFlight = Math.Max(0, bytesInFlight - info.m);
-				latest = Math.Max(latest, info.l);
+				if (!info.inFlight) continue;
+				bytesInFlight = Math.Max(0, bytesInFlight - info.size);
+				latest = Math.Max(latest, info.timeSent);
 			}
 			if (latest > recoveryStart) {
 				recoveryStart = MonotonicClock.NowMilliseconds();
@@ -145,7 +145,7 @@ namespace CloudStorage {
 		public void e(ObjectList2 discarded) {
 			for (int i = 0; i < discarded.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)discarded[i];
-				if (info.j) bytesInFlight = Math.Max(0, bytesInFlight - info.m);
+				if (info.inFlight) bytesInFlight = Math.Max(0, bytesInFlight - info.size);
 			}
 		}
 

@@ -27,13 +27,13 @@ namespace CloudStorage.Tests {
         "2158407dd074ee");
       TlsSession tls = NewSession();
       PacketBuffer2 reader = new PacketBuffer2(datagram);
-      Assert.Equal(0xC0, QuicPacket.v(reader));
-      QuicPacket packet = QuicPacket.p(reader, tls);
+      Assert.Equal(0xC0, QuicPacket.PeekType(reader));
+      QuicPacket packet = QuicPacket.ReadProtected(reader, tls);
       Assert.IsType<InitialPacket>(packet);
-      Assert.Equal(1L, packet.r());
-      Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.o(((InitialPacket)packet).v()));
+      Assert.Equal(1L, packet.GetPacketNumber());
+      Assert.Equal("f067a5502a4262b5", PacketHeaderFactory.ToHex(((InitialPacket)packet).GetSourceConnectionId()));
       Assert.Equal(0, reader.GetRemaining());
-      ObjectList2 frames = packet.x();
+      ObjectList2 frames = packet.GetFrames();
       Assert.Equal(2, frames.Count);
       Assert.Equal(0L, ((AckFrame2)frames[0]).GetLargestAcked());
       CryptoFrame2 crypto = (CryptoFrame2)frames[1];
@@ -42,7 +42,7 @@ namespace CloudStorage.Tests {
 
       // A changed byte of the payload fails the AEAD check.
       datagram[datagram.Length - 1] ^= 1;
-      Assert.Throws<ApiException>(() => QuicPacket.p(new PacketBuffer2(datagram), NewSession()));
+      Assert.Throws<ApiException>(() => QuicPacket.ReadProtected(new PacketBuffer2(datagram), NewSession()));
     }
 
     // The client's Initial as the connection builds it (RFC 9001 A.2 header: version 1, 4-byte packet number 2,
@@ -51,28 +51,28 @@ namespace CloudStorage.Tests {
     public void ClientInitialRoundTrips() {
       TlsSession tls = NewSession();
       InitialPacket initial = new InitialPacket();
-      initial.J(1);
-      initial.C(new byte[0]);
-      initial.q(Dcid);
-      initial.C(2L);
+      initial.SetVersion(1);
+      initial.SetSourceConnectionId(new byte[0]);
+      initial.SetDestinationConnectionId(Dcid);
+      initial.SetPacketNumber(2L);
       byte[] hello = new byte[241];
       new Random(1).NextBytes(hello);
-      initial.l(new CryptoFrame2(0L, hello));
-      initial.l(new PaddingFrame2(1162 - 4 - hello.Length));
+      initial.AddFrame(new CryptoFrame2(0L, hello));
+      initial.AddFrame(new PaddingFrame2(1162 - 4 - hello.Length));
       PacketBuffer2 output = new PacketBuffer2(new byte[1500]);
       output.ResetBuffer();
-      initial.Ad(output, tls);
+      initial.WriteProtected(output, tls);
       byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
       byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
         System.Text.Encoding.ASCII.GetBytes("client in"), new byte[0], 32, 0);
-      Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.o(clientSecret));
+      Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.ToHex(clientSecret));
       PacketKeys keys = new PacketKeys("SHA256", clientSecret, 16);
       byte[] copy = (byte[])sent.Clone();
       int pnLength = keys.UnprotectHeader(copy, 0, 18);
       Assert.Equal(4, pnLength);
-      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.o(StringUtil2.Copy(copy, 0, 22)));
+      Assert.Equal("c300000001088394c8f03e5157080000449e00000002", PacketHeaderFactory.ToHex(StringUtil2.Copy(copy, 0, 22)));
       byte[] plain = keys.Open(2L, StringUtil2.Copy(copy, 0, 22), StringUtil2.Copy(copy, 22, copy.Length - 22));
       ObjectList2 frames = Frame2.ParseFrames(plain);
       Assert.Equal(hello, ((CryptoFrame2)frames[0]).Data);
