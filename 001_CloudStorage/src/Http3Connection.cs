@@ -341,7 +341,7 @@ namespace CloudStorage
             for (int i = 0; i < streams.Count; i++)
             {
                 var stream = (QuicStream) streams[i];
-                if (stream.W() == streamId)
+                if (stream.GetId() == streamId)
                 {
                     return stream;
                 }
@@ -394,7 +394,7 @@ namespace CloudStorage
                     // A stream kind of 3 is handled here as a peer-initiated unidirectional
                     // stream. Its first byte names the stream type, so that byte is read and
                     // skipped only on the first data for the stream, before a buffer exists.
-                    if (stream.U() == 3)
+                    if (stream.GetStreamType() == 3)
                     {
                         // An empty first chunk on such a stream would throw here. The catch below
                         // reports it like any other error.
@@ -619,7 +619,7 @@ namespace CloudStorage
             {
                 return false;
             }
-            if (stream.GM())
+            if (stream.IsReceiveClosed())
             {
                 return true;
             }

@@ -84,7 +84,7 @@ namespace CloudStorage
 		#region Async Methods
 		public ObjectList2 GetStreamList()
 		{
-			return streams.M();
+			return streams.GetStreams();
 		}
 
 		public async Task StartConnectionAsync(bool connect)
@@ -117,16 +117,16 @@ namespace CloudStorage
 
 		public long OpenStreamByConfig()
 		{
-			QuicStream stream = streams.C(useBidirectionalStreams, IsClient());
+			QuicStream stream = streams.OpenLocalStream(useBidirectionalStreams, IsClient());
 			if (stream == null) throw new ApiException(202, "The number of streams created exceeded the maximum allowed value");
-			return stream.W();
+			return stream.GetId();
 		}
 
 		public long OpenUnidirectionalStream()
 		{
-			QuicStream stream = streams.C(false, IsClient());
+			QuicStream stream = streams.OpenLocalStream(false, IsClient());
 			if (stream == null) throw new ApiException(202, "The number of streams created exceeded the maximum allowed value");
-			return stream.W();
+			return stream.GetId();
 		}
 
 		public async Task SendStringAsync(long streamId, string text)
@@ -377,7 +377,7 @@ namespace CloudStorage
 				case 2:
 				{
 					if (!IsConnected()) throw new ApiException(1006, "Action impossible while not connected.");
-					QuicStream stream = streams.q(currentStreamId);
+					QuicStream stream = streams.GetStream(currentStreamId);
 					if (stream == null) throw new ApiException(202, "invalid stream id");
 					// Without a positive timeout, or when called through SendStreamSegmentAsync,
 					// data is handed to the stream at once without waiting for it to drain.
@@ -394,21 +394,21 @@ namespace CloudStorage
 				case 4:
 				{
 					LogInfo("Close stream: " + currentStreamId + ", Error: " + errorCode);
-					QuicStream stream = streams.q(currentStreamId);
+					QuicStream stream = streams.GetStream(currentStreamId);
 					if (stream == null) throw new ApiException(202, "invalid stream id");
 					// The stream is scheduled so the sender picks up its closing frames. The wait
 					// ends when the sender removes it from the stream manager after those frames
 					// go out.
-					if (stream.GY())
+					if (stream.IsSendOpen())
 					{
-						stream.C(errorCode);
+						stream.Reset(errorCode);
 						ScheduleStream(stream);
-						while (streams.q(stream.W()) != null)
+						while (streams.GetStream(stream.GetId()) != null)
 						{
 							await k();
 						}
 					}
-					streams.I(stream.W());
+					streams.Remove(stream.GetId());
 					break;
 				}
 				case 1:
@@ -431,13 +431,13 @@ namespace CloudStorage
 				// accepted per call comes from stream.r(). Once everything is written, the loop
 				// keeps yielding while the stream still has unsent data (GT), so the call returns
 				// only after the data has been handed to the sender.
-				if (written < length && !stream.F())
+				if (written < length && !stream.IsResetting())
 				{
 					ApiException error = null;
 					try
 					{
 						ScheduleStream(stream);
-						stream.C(data, offset + written, length - written, fin);
+						stream.Write(data, offset + written, length - written, fin);
 					}
 					catch (ApiException ex)
 					{
@@ -449,14 +449,14 @@ namespace CloudStorage
 						// until the stream reports Z and then retries. Every other error
 						// propagates to the caller.
 						if (error.GetCode() != 135) throw error;
-						while (!stream.Z())
+						while (!stream.HasBufferRoom())
 						{
 							await k();
 						}
 					}
-					written += stream.r();
+					written += stream.GetAcceptedCount();
 				}
-				else if (stream.GT())
+				else if (stream.HasQueuedData())
 				{
 					await k();
 				}
@@ -470,7 +470,7 @@ namespace CloudStorage
 		private void WriteStreamInline(QuicStream stream, byte[] data, int offset, int length, bool fin)
 		{
 			ScheduleStream(stream);
-			stream.C(data, offset, length, fin);
+			stream.Write(data, offset, length, fin);
 		}
 
 		private void OnRetryFailure(string message)
@@ -514,7 +514,7 @@ namespace CloudStorage
 				// callback are still always reached.
 				try
 				{
-					streams.x();
+					streams.Clear();
 				}
 				catch (Exception)
 				{
@@ -618,14 +618,14 @@ namespace CloudStorage
 					case 4:
 					{
 						ResetStreamFrame2 reset = (ResetStreamFrame2)frame;
-						QuicStream stream = streams.q(reset.StreamId);
+						QuicStream stream = streams.GetStream(reset.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a RESET_STREAM for an unknow stream: " + reset.StreamId);
 						}
 						else
 						{
-							stream.p(reset);
+							stream.OnPeerReset(reset);
 						}
 						break;
 					}
@@ -636,7 +636,7 @@ namespace CloudStorage
 						// manager and treated as acknowledged. This lets loss detection release
 						// their bytes and stops them from being resent.
 						ObjectList2 ackedPackets = packetNumbers.TakeAppPacketsForStream(stop.StreamId);
-						QuicStream stream = streams.q(stop.StreamId);
+						QuicStream stream = streams.GetStream(stop.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a STOP_SENDING for an unknow stream: " + stop.StreamId);
@@ -644,12 +644,12 @@ namespace CloudStorage
 						else
 						{
 							ProcessAckedPackets(ackedPackets);
-							stream.K(stop);
-							pendingStreamMap.Remove(stream.W());
+							stream.OnStopSending(stop);
+							pendingStreamMap.Remove(stream.GetId());
 							for (int i = 0; i < sendStreams.Count; i++)
 							{
 								QuicStream candidate = (QuicStream)sendStreams[i];
-								if (candidate.W() == stream.W())
+								if (candidate.GetId() == stream.GetId())
 								{
 									sendStreams.RemoveAt(i);
 									break;
@@ -715,19 +715,19 @@ namespace CloudStorage
 					case 15:
 					{
 						StreamFrame2 streamFrame = (StreamFrame2)frame;
-						QuicStream stream = streams.q(streamFrame.StreamId);
+						QuicStream stream = streams.GetStream(streamFrame.StreamId);
 						if (stream == null)
 						{
 							// A frame for a stream that already existed and was removed is
 							// dropped. Note that return ends processing of the whole packet, so
 							// the ACK tracker does not record it.
-							if (streams.F(streamFrame.StreamId))
+							if (streams.WasRemoved(streamFrame.StreamId))
 							{
 								LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
 								return;
 							}
 							LogVerbose("Open stream: " + streamFrame.StreamId);
-							stream = streams.l(streamFrame.StreamId);
+							stream = streams.OpenPeerStream(streamFrame.StreamId);
 							if (stream == null)
 							{
 								LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
@@ -740,23 +740,23 @@ namespace CloudStorage
 						}
 						if (streamFrame.Data.Length != 0)
 						{
-							byte[] received = stream.e(streamFrame);
+							byte[] received = stream.Receive(streamFrame);
 							if (received != null)
 							{
 								await ReceiveStreamDataAsync(streamFrame.StreamId, received, 0, received.Length);
 							}
 							// Received bytes are counted against the stream's receive window so a
 							// later window update can be computed.
-							stream.D().uB(streamFrame.Data.Length);
+							stream.GetFlowController().OnReceived(streamFrame.Data.Length);
 						}
 						if (streamFrame.IsFinished())
 						{
 							// The stream is removed only when its state is 3. For other states,
 							// the FIN alone does not close it.
-							if (stream.U() == 3)
+							if (stream.GetStreamType() == 3)
 							{
 								OnStreamClosed(streamFrame.StreamId);
-								streams.I(streamFrame.StreamId);
+								streams.Remove(streamFrame.StreamId);
 							}
 						}
 						break;
@@ -764,20 +764,20 @@ namespace CloudStorage
 					case 16:
 					{
 						MaxDataFrame2 maxData = (MaxDataFrame2)frame;
-						flowController.H(maxData.MaxData);
+						flowController.RaiseSendLimit(maxData.MaxData);
 						break;
 					}
 					case 17:
 					{
 						MaxStreamDataFrame2 maxStreamData = (MaxStreamDataFrame2)frame;
-						QuicStream stream = streams.q(maxStreamData.StreamId);
+						QuicStream stream = streams.GetStream(maxStreamData.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamData.StreamId);
 						}
 						else
 						{
-							stream.D().H(maxStreamData.MaxStreamData);
+							stream.GetFlowController().RaiseSendLimit(maxStreamData.MaxStreamData);
 						}
 						break;
 					}
@@ -786,9 +786,9 @@ namespace CloudStorage
 						MaxStreamsFrame2 maxStreams = (MaxStreamsFrame2)frame;
 						// MAX_STREAMS may only raise a limit. Equal or lower values are logged and
 						// ignored.
-						if (maxStreams.MaxStreams > streams.n())
+						if (maxStreams.MaxStreams > streams.GetPeerBidiLimit())
 						{
-							streams.x(maxStreams.MaxStreams);
+							streams.SetPeerBidiLimit(maxStreams.MaxStreams);
 						}
 						else
 						{
@@ -799,9 +799,9 @@ namespace CloudStorage
 					case 19:
 					{
 						MaxStreamsFrame2 maxStreams = (MaxStreamsFrame2)frame;
-						if (maxStreams.MaxStreams > streams.D())
+						if (maxStreams.MaxStreams > streams.GetPeerUniLimit())
 						{
-							streams.o(maxStreams.MaxStreams);
+							streams.SetPeerUniLimit(maxStreams.MaxStreams);
 						}
 						else
 						{
@@ -812,7 +812,7 @@ namespace CloudStorage
 					case 20:
 						// The peer is blocked on connection-level credit, so a MAX_DATA frame is
 						// queued only when the local window is due for an update.
-						if (flowController.T())
+						if (flowController.IsMaxDataDue())
 						{
 							QueueFlowBlocked(false, -1L);
 						}
@@ -824,12 +824,12 @@ namespace CloudStorage
 					case 21:
 					{
 						StreamDataBlockedFrame2 blocked = (StreamDataBlockedFrame2)frame;
-						QuicStream stream = streams.q(blocked.StreamId);
+						QuicStream stream = streams.GetStream(blocked.StreamId);
 						if (stream == null)
 						{
 							ReportError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blocked.StreamId);
 						}
-						else if (stream.D().x())
+						else if (stream.GetFlowController().IsWindowUpdateDue())
 						{
 							QueueFlowBlocked(true, blocked.StreamId);
 						}
@@ -1127,7 +1127,7 @@ namespace CloudStorage
 			int size = 0;
 			ObjectList2 frames = new ObjectList2();
 			bool ackOnly = false;
-			long window = lossDetector.p();
+			long window = lossDetector.GetAvailableWindow();
 			if (!(window > 0L))
 			{
 				ackOnly = true;
@@ -1153,7 +1153,7 @@ namespace CloudStorage
 
 			// Stream data is added only when connection flow credit remains and the packet is not
 			// ACK-only.
-			if (flowController.ui() > 0L && !ackOnly && sendStreams.Count > 0)
+			if (flowController.GetSendCredit() > 0L && !ackOnly && sendStreams.Count > 0)
 			{
 				while (sendStreams.Count > 0)
 				{
@@ -1164,9 +1164,9 @@ namespace CloudStorage
 					QuicStream stream = (QuicStream)sendStreams[streamIndex];
 					// Streams with no flow credit are skipped in favour of the first one that has
 					// some. If none have credit, stream filling stops for this packet.
-					if (stream.D().ui() == 0L)
+					if (stream.GetFlowController().GetSendCredit() == 0L)
 					{
-						while (stream.D().ui() == 0L)
+						while (stream.GetFlowController().GetSendCredit() == 0L)
 						{
 							streamIndex++;
 							if (streamIndex >= sendStreams.Count) break;
@@ -1178,35 +1178,35 @@ namespace CloudStorage
 					// The chosen stream is moved out of the rotation and re-added at the end
 					// below, which gives round-robin order across streams.
 					sendStreams.RemoveAt(streamIndex);
-					StreamFrame2 streamFrame = stream.T(maxSize - size);
+					StreamFrame2 streamFrame = stream.TakeFrame(maxSize - size);
 					if (streamFrame != null)
 					{
 						frames.Add(streamFrame);
 						size += ((Frame2)streamFrame).GetEncodedLength();
 					}
-					else if (stream.F())
+					else if (stream.IsResetting())
 					{
-						ObjectList2 closingFrames = stream.M();
+						ObjectList2 closingFrames = stream.GetResetFrames();
 						for (int i = 0; i < closingFrames.Count; i++)
 						{
 							Frame2 closingFrame = (Frame2)closingFrames[i];
 							frames.Add(closingFrame);
 							size += closingFrame.GetEncodedLength();
 						}
-						OnStreamClosed(stream.W());
-						streams.I(stream.W());
+						OnStreamClosed(stream.GetId());
+						streams.Remove(stream.GetId());
 					}
 
 					// A stream stays scheduled while it has more to send and is not closing, or
 					// when it is closing and still produced data this time. Otherwise it leaves
 					// the schedule map so ScheduleStream can add it again later.
-					if ((!stream.F() && stream.Y()) || (stream.F() && streamFrame != null))
+					if ((!stream.IsResetting() && stream.HasDataToSend()) || (stream.IsResetting() && streamFrame != null))
 					{
 						sendStreams.Add(stream);
 					}
 					else
 					{
-						pendingStreamMap.Remove(stream.W());
+						pendingStreamMap.Remove(stream.GetId());
 					}
 				}
 			}
@@ -1242,16 +1242,16 @@ namespace CloudStorage
 
 		private void QueueBlockedFrames()
 		{
-			if (flowController.b())
+			if (flowController.TakeBlocked())
 			{
-				EnqueueFrame(new DataBlockedFrame2(flowController.U()));
+				EnqueueFrame(new DataBlockedFrame2(flowController.GetBlockedLimit()));
 			}
 			for (int i = 0; i < sendStreams.Count; i++)
 			{
 				QuicStream stream = (QuicStream)sendStreams[i];
-				if (stream.D().b())
+				if (stream.GetFlowController().TakeBlocked())
 				{
-					EnqueueFrame(new StreamDataBlockedFrame2(stream.W(), stream.D().U()));
+					EnqueueFrame(new StreamDataBlockedFrame2(stream.GetId(), stream.GetFlowController().GetBlockedLimit()));
 				}
 			}
 		}
@@ -1364,7 +1364,7 @@ namespace CloudStorage
 				if (options != null)
 				{
 					var data = packetWriter.ToArray();
-					await options.x(data, GetRemoteHost(), GetRemotePort());
+					await options.SendAsync(data, GetRemoteHost(), GetRemotePort());
 				}
 				else
 				{
@@ -1542,7 +1542,7 @@ namespace CloudStorage
 			if (!CanSendPackets()) return 0L;
 			// The usable window is the smaller of the congestion window and connection flow
 			// credit, and zero while sends are paused.
-			return Math.Min(lossDetector.p(), flowController.ui());
+			return Math.Min(lossDetector.GetAvailableWindow(), flowController.GetSendCredit());
 		}
 
 		public bool IsSendingPaused()
@@ -1554,12 +1554,12 @@ namespace CloudStorage
 		#region Recovery Methods
 		public void OnPacketAcked(SentPacketInfo info)
 		{
-			lossDetector.J(info.size);
+			lossDetector.OnPacketSent(info.size);
 		}
 
 		public void ProcessAckedPackets(ObjectList2 ackedPackets)
 		{
-			lossDetector.C(ackedPackets);
+			lossDetector.OnPacketsAcked(ackedPackets);
 			for (int i = 0; i < ackedPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)ackedPackets[i];
@@ -1573,10 +1573,10 @@ namespace CloudStorage
 						if (frame is StreamFrame2)
 						{
 							StreamFrame2 streamFrame = (StreamFrame2)frame;
-							QuicStream stream = streams.q(streamFrame.StreamId);
+							QuicStream stream = streams.GetStream(streamFrame.StreamId);
 							if (stream != null)
 							{
-								stream.H(streamFrame);
+								stream.OnFrameAcked(streamFrame);
 							}
 							else
 							{
@@ -1596,7 +1596,7 @@ namespace CloudStorage
 		{
 			// Lost Initial and Handshake packets are resent whole under new numbers. For 1-RTT
 			// packets, stream data is handed back to its stream and other frames are requeued.
-			lossDetector.r(lostPackets);
+			lossDetector.OnPacketsLost(lostPackets);
 			for (int i = 0; i < lostPackets.Count; i++)
 			{
 				SentPacketInfo info = (SentPacketInfo)lostPackets[i];
@@ -1623,10 +1623,10 @@ namespace CloudStorage
 						if (frame is StreamFrame2)
 						{
 							StreamFrame2 streamFrame = (StreamFrame2)frame;
-							QuicStream stream = streams.q(streamFrame.StreamId);
+							QuicStream stream = streams.GetStream(streamFrame.StreamId);
 							if (stream != null)
 							{
-								stream.r(streamFrame);
+								stream.OnFrameLost(streamFrame);
 								ScheduleStream(stream);
 							}
 							else
@@ -1678,7 +1678,7 @@ namespace CloudStorage
 			// Discarding a space drops its send state, its loss accounting and any queued packets
 			// of that space, so none of them are sent later.
 			ObjectList2 discarded = packetNumbers.DiscardPacketNumberSpace(space);
-			lossDetector.e(discarded);
+			lossDetector.OnPacketsDiscarded(discarded);
 			for (int i = sentPackets.Count - 1; i >= 0; i--)
 			{
 				QuicPacket packet = (QuicPacket)sentPackets[i];
@@ -1703,12 +1703,12 @@ namespace CloudStorage
 		{
 			if (!forStream)
 			{
-				EnqueueFrame(new MaxDataFrame2(flowController.uR()));
+				EnqueueFrame(new MaxDataFrame2(flowController.UpdateReceiveLimit()));
 			}
 			else
 			{
-				QuicStream stream = streams.q(streamId);
-				EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.D().uR()));
+				QuicStream stream = streams.GetStream(streamId);
+				EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.GetFlowController().UpdateReceiveLimit()));
 			}
 		}
 
@@ -1716,7 +1716,7 @@ namespace CloudStorage
 		{
 			peerParams = tls.GetPeerParameters();
 			LogVerbose("Transport Parameter (Peer): " + peerParams);
-			flowController.H(peerParams.MaxData);
+			flowController.RaiseSendLimit(peerParams.MaxData);
 			// The idle timeout is the smaller of the two advertised values. For example, 30000
 			// locally and 10000 from the peer gives 10000. When both are zero, the timeout is
 			// disabled. When only one is non-zero, the minimum is zero, which also leaves the
@@ -1731,10 +1731,10 @@ namespace CloudStorage
 			}
 			// Local limits govern streams the peer opens, and the peer's limits govern streams
 			// opened here.
-			streams.g(localParams.MaxStreamsBidi);
-			streams.D((long)localParams.MaxStreamsUni);
-			streams.x((long)peerParams.MaxStreamsBidi);
-			streams.o(peerParams.MaxStreamsUni);
+			streams.SetLocalBidiLimit(localParams.MaxStreamsBidi);
+			streams.SetLocalUniLimit((long)localParams.MaxStreamsUni);
+			streams.SetPeerBidiLimit((long)peerParams.MaxStreamsBidi);
+			streams.SetPeerUniLimit(peerParams.MaxStreamsUni);
 		}
 
 		public async Task FinishHandshakeAsync()
@@ -1810,9 +1810,9 @@ namespace CloudStorage
 		private void ScheduleStream(QuicStream stream)
 		{
 			// The map keeps each stream in the send rotation at most once.
-			if (CollectionUtil.Lookup(pendingStreamMap, stream.W()) == null)
+			if (CollectionUtil.Lookup(pendingStreamMap, stream.GetId()) == null)
 			{
-				CollectionUtil.Store(pendingStreamMap, stream.W(), stream.W());
+				CollectionUtil.Store(pendingStreamMap, stream.GetId(), stream.GetId());
 				sendStreams.Add(stream);
 			}
 		}

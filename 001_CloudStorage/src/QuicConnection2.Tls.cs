@@ -39,7 +39,7 @@ namespace CloudStorage {
 		void IQuicConnection.OnPacketRemoved(SentPacketInfo info) {
 			ObjectList2 removed = new ObjectList2();
 			removed.Add(info);
-			congestion.e(removed);
+			congestion.OnPacketsDiscarded(removed);
 		}
 		void IQuicConnection.ProcessAckedPackets(ObjectList2 ackedPackets) { OnPacketsAcked(ackedPackets); }
 		void IQuicConnection.ProcessLostPackets(ObjectList2 lostPackets) { OnPacketsLost(lostPackets); }

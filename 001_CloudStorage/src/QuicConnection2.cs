@@ -125,7 +125,7 @@ namespace CloudStorage
         }
         public ObjectList2 GetStreams()
         {
-            return streams.M();
+            return streams.GetStreams();
         }
         public bool IsConnected()
         {
@@ -163,21 +163,21 @@ namespace CloudStorage
         public long OpenBidirectionalStream()
         {
             QuicStream stream;
-            stream = streams.C(useBidirectionalStream, this.IsServerRole());
+            stream = streams.OpenLocalStream(useBidirectionalStream, this.IsServerRole());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.W();
+            return stream.GetId();
         }
         public long OpenUnidirectionalStream()
         {
-            QuicStream stream = streams.C(false, this.IsServerRole());
+            QuicStream stream = streams.OpenLocalStream(false, this.IsServerRole());
             if (stream == null)
             {
                 throw new ServiceException(202, "The number of streams created exceeded the maximum allowed value");
             }
-            return stream.W();
+            return stream.GetId();
         }
         public void SendOnStream(long streamId, byte[] data, int offset, int length)
         {
@@ -424,7 +424,7 @@ namespace CloudStorage
                     case 2:
                         if (!this.IsConnected())
                             throw new ServiceException(1006, "Action impossible while not connected.");
-                        QuicStream sendStream = streams.q(this.pendingStreamId);
+                        QuicStream sendStream = streams.GetStream(this.pendingStreamId);
                         if (sendStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // Non-blocking writes are used for inline sends or when no timeout is
@@ -442,20 +442,20 @@ namespace CloudStorage
                         break;
                     case 4:
                         LogInfo("Close stream: " + this.pendingStreamId + ", Error: " + this.pendingErrorCode);
-                        QuicStream closingStream = streams.q(this.pendingStreamId);
+                        QuicStream closingStream = streams.GetStream(this.pendingStreamId);
                         if (closingStream == null)
                             throw new ServiceException(202, "invalid stream id");
                         // When the stream is still open, a reset is sent and the call waits until
                         // the stream leaves the table. It is then removed here either way.
-                        if (closingStream.GY())
+                        if (closingStream.IsSendOpen())
                         {
-                            closingStream.C(pendingErrorCode);
+                            closingStream.Reset(pendingErrorCode);
                             ScheduleStream(closingStream);
-                            while (streams.q(closingStream.W()) != null)
+                            while (streams.GetStream(closingStream.GetId()) != null)
                                 this.Ok();
                         }
 
-                        streams.I(closingStream.W());
+                        streams.Remove(closingStream.GetId());
                         break;
                     case 1:
                         LogInfo("Start to disconnect from the remote server");
@@ -471,12 +471,12 @@ namespace CloudStorage
             int written = 0;
             while (true)
             {
-                if (written < length && !stream.F())
+                if (written < length && !stream.IsResetting())
                 {
                     try
                     {
                         ScheduleStream(stream);
-                        stream.C(data, offset + written, length - written, fin);
+                        stream.Write(data, offset + written, length - written, fin);
                     }
                     catch (ServiceException error)
                     {
@@ -487,15 +487,15 @@ namespace CloudStorage
                             throw error;
                         }
 
-                        while (!stream.Z())
+                        while (!stream.HasBufferRoom())
                             this.Ok();
                     }
 
                     // stream.r() is taken as the count accepted by the last U call, so written
                     // advances by partial writes.
-                    written = written + stream.r();
+                    written = written + stream.GetAcceptedCount();
                 }
-                else if (stream.GT())
+                else if (stream.HasQueuedData())
                 {
                     this.Ok();
                 }
@@ -508,7 +508,7 @@ namespace CloudStorage
         private void WriteStream(QuicStream stream, byte[] data, int offset, int length, bool fin)
         {
             ScheduleStream(stream);
-            stream.C(data, offset, length, fin);
+            stream.Write(data, offset, length, fin);
         }
         private void NotifyFailure(string message)
         {
@@ -553,7 +553,7 @@ namespace CloudStorage
                 // reached.
                 try
                 {
-                    streams.x();
+                    streams.Clear();
                 }
                 catch (System.Exception)
                 {
@@ -673,21 +673,21 @@ namespace CloudStorage
                         break;
                     case 4:
                         ResetStreamFrame2 resetFrame = (ResetStreamFrame2)frame;
-                        QuicStream resetStream = streams.q(resetFrame.StreamId);
+                        QuicStream resetStream = streams.GetStream(resetFrame.StreamId);
                         if (resetStream == null)
                         {
                             RaiseError(1001, "Received a RESET_STREAM for an unknow stream: " + resetFrame.StreamId);
                         }
                         else
                         {
-                            resetStream.p(resetFrame);
+                            resetStream.OnPeerReset(resetFrame);
                         }
 
                         break;
                     case 5:
                         StopSendingFrame2 stopFrame = (StopSendingFrame2)frame;
                         ObjectList2 ackedPackets = ackTracker.TakeAppPacketsForStream(stopFrame.StreamId);
-                        QuicStream stoppedStream = streams.q(stopFrame.StreamId);
+                        QuicStream stoppedStream = streams.GetStream(stopFrame.StreamId);
                         if (stoppedStream == null)
                         {
                             RaiseError(1001, "Received a STOP_SENDING for an unknow stream: " + stopFrame.StreamId);
@@ -695,12 +695,12 @@ namespace CloudStorage
                         else
                         {
                             OnPacketsAcked(ackedPackets);
-                            stoppedStream.K(stopFrame);
-                            pendingStreamIds.Remove(stoppedStream.W());
+                            stoppedStream.OnStopSending(stopFrame);
+                            pendingStreamIds.Remove(stoppedStream.GetId());
                             for (int k = 0; k < streamsToSend.Count; k++)
                             {
                                 QuicStream queuedStream = (QuicStream)streamsToSend[k];
-                                if (queuedStream.W() == stoppedStream.W())
+                                if (queuedStream.GetId() == stoppedStream.GetId())
                                 {
                                     streamsToSend.RemoveAt(k);
                                     break;
@@ -763,20 +763,20 @@ namespace CloudStorage
                     case 14:
                     case 15:
                         StreamFrame2 streamFrame = (StreamFrame2)frame;
-                        QuicStream dataStream = streams.q(streamFrame.StreamId);
+                        QuicStream dataStream = streams.GetStream(streamFrame.StreamId);
                         if (dataStream == null)
                         {
                             // STREAM frames for a stream that already existed and was closed end
                             // processing of this whole packet. The remaining frames and the
                             // loss-detector update are skipped.
-                            if (streams.F(streamFrame.StreamId))
+                            if (streams.WasRemoved(streamFrame.StreamId))
                             {
                                 LogVerbose("Recv STREAM frame for an old stream: " + streamFrame.StreamId + ", ignore it");
                                 return;
                             }
 
                             LogVerbose("Open stream: " + streamFrame.StreamId);
-                            dataStream = streams.l(streamFrame.StreamId);
+                            dataStream = streams.OpenPeerStream(streamFrame.StreamId);
                             if (dataStream == null)
                             {
                                 LogVerbose("Cannot create the stream for '" + streamFrame.StreamId + "'");
@@ -793,7 +793,7 @@ namespace CloudStorage
 
                         if (streamFrame.Data.Length != 0)
                         {
-                            byte[] received = dataStream.e(streamFrame);
+                            byte[] received = dataStream.Receive(streamFrame);
                             if (received != null)
                             {
                                 this.OnStreamData(streamFrame.StreamId, received, 0, received.Length);
@@ -801,35 +801,35 @@ namespace CloudStorage
 
                             // Received bytes are credited to the stream's flow control after
                             // delivery.
-                            dataStream.D().uB(streamFrame.Data.Length);
+                            dataStream.GetFlowController().OnReceived(streamFrame.Data.Length);
                         }
 
                         if (streamFrame.IsFinished())
                         {
                             // A FIN closes the stream only when its state is 3; the stream is then
                             // dropped from the table.
-                            if (dataStream.U() == 3)
+                            if (dataStream.GetStreamType() == 3)
                             {
                                 this.OnStreamFinished(streamFrame.StreamId);
-                                streams.I(streamFrame.StreamId);
+                                streams.Remove(streamFrame.StreamId);
                             }
                         }
 
                         break;
                     case 16:
                         MaxDataFrame2 maxDataFrame = (MaxDataFrame2)frame;
-                        flowControl.H(maxDataFrame.MaxData);
+                        flowControl.RaiseSendLimit(maxDataFrame.MaxData);
                         break;
                     case 17:
                         MaxStreamDataFrame2 maxStreamDataFrame = (MaxStreamDataFrame2)frame;
-                        QuicStream limitedStream = streams.q(maxStreamDataFrame.StreamId);
+                        QuicStream limitedStream = streams.GetStream(maxStreamDataFrame.StreamId);
                         if (limitedStream == null)
                         {
                             RaiseError(1001, "Received a MAX_STREAM_DATA for an unknow stream: " + maxStreamDataFrame.StreamId);
                         }
                         else
                         {
-                            limitedStream.D().H(maxStreamDataFrame.MaxStreamData);
+                            limitedStream.GetFlowController().RaiseSendLimit(maxStreamDataFrame.MaxStreamData);
                         }
 
                         break;
@@ -837,9 +837,9 @@ namespace CloudStorage
                         MaxStreamsFrame2 maxBidiStreamsFrame = (MaxStreamsFrame2)frame;
                         // MAX_STREAMS can only raise a limit; a value that is not larger is
                         // ignored.
-                        if (maxBidiStreamsFrame.MaxStreams > streams.n())
+                        if (maxBidiStreamsFrame.MaxStreams > streams.GetPeerBidiLimit())
                         {
-                            streams.x(maxBidiStreamsFrame.MaxStreams);
+                            streams.SetPeerBidiLimit(maxBidiStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -849,9 +849,9 @@ namespace CloudStorage
                         break;
                     case 19:
                         MaxStreamsFrame2 maxUniStreamsFrame = (MaxStreamsFrame2)frame;
-                        if (maxUniStreamsFrame.MaxStreams > streams.D())
+                        if (maxUniStreamsFrame.MaxStreams > streams.GetPeerUniLimit())
                         {
-                            streams.o(maxUniStreamsFrame.MaxStreams);
+                            streams.SetPeerUniLimit(maxUniStreamsFrame.MaxStreams);
                         }
                         else
                         {
@@ -860,7 +860,7 @@ namespace CloudStorage
 
                         break;
                     case 20:
-                        if (flowControl.T())
+                        if (flowControl.IsMaxDataDue())
                         {
                             QueueFlowControlUpdate(false, -1);
                         }
@@ -872,12 +872,12 @@ namespace CloudStorage
                         break;
                     case 21:
                         StreamDataBlockedFrame2 blockedFrame = (StreamDataBlockedFrame2)frame;
-                        QuicStream blockedStream = streams.q(blockedFrame.StreamId);
+                        QuicStream blockedStream = streams.GetStream(blockedFrame.StreamId);
                         if (blockedStream == null)
                         {
                             RaiseError(1001, "Received a STREAM_DATA_BLOCKED for an unknow stream: " + blockedFrame.StreamId);
                         }
-                        else if (blockedStream.D().x())
+                        else if (blockedStream.GetFlowController().IsWindowUpdateDue())
                         {
                             QueueFlowControlUpdate(true, blockedFrame.StreamId);
                         }
@@ -1187,7 +1187,7 @@ namespace CloudStorage
             int size = 0;
             ObjectList2 frames = new ObjectList2();
             bool ackOnly = false;
-            long window = congestion.p();
+            long window = congestion.GetAvailableWindow();
             if (window <= 0)
             {
                 ackOnly = true;
@@ -1222,7 +1222,7 @@ namespace CloudStorage
                 }
             }
 
-            if (flowControl.ui() > 0 && !ackOnly && streamsToSend.Count > 0)
+            if (flowControl.GetSendCredit() > 0 && !ackOnly && streamsToSend.Count > 0)
             {
                 while (streamsToSend.Count > 0)
                 {
@@ -1236,12 +1236,12 @@ namespace CloudStorage
 
                     int streamIndex = 0;
                     QuicStream stream = (QuicStream)streamsToSend[streamIndex];
-                    if (stream.D().ui() == 0)
+                    if (stream.GetFlowController().GetSendCredit() == 0)
                     {
                         // Skips streams whose own flow-control credit is zero and takes the first
                         // stream that can still send. If every queued stream is blocked, nothing
                         // is taken from the stream list this round.
-                        while (stream.D().ui() == 0)
+                        while (stream.GetFlowController().GetSendCredit() == 0)
                         {
                             streamIndex++;
                             if (!(streamIndex < streamsToSend.Count))
@@ -1263,15 +1263,15 @@ namespace CloudStorage
                     // round-robin.
                     streamsToSend.RemoveAt(streamIndex);
                     int available = maxSize - size;
-                    StreamFrame2 streamFrame = stream.T(available);
+                    StreamFrame2 streamFrame = stream.TakeFrame(available);
                     if (streamFrame != null)
                     {
                         frames.Add(streamFrame);
                         size = size + ((Frame2)streamFrame).GetEncodedLength();
                     }
-                    else if (stream.F())
+                    else if (stream.IsResetting())
                     {
-                        ObjectList2 closeFrames = stream.M();
+                        ObjectList2 closeFrames = stream.GetResetFrames();
                         for (int k = 0; k < closeFrames.Count; k++)
                         {
                             Frame2 closeFrame = (Frame2)closeFrames[k];
@@ -1279,20 +1279,20 @@ namespace CloudStorage
                             size = size + closeFrame.GetEncodedLength();
                         }
 
-                        this.OnStreamFinished(stream.W());
-                        streams.I(stream.W());
+                        this.OnStreamFinished(stream.GetId());
+                        streams.Remove(stream.GetId());
                     }
 
                     // A stream stays scheduled while it is not finished and still has data, or
                     // when it finished but just produced a frame. Otherwise its id is dropped from
                     // pendingStreamIds so ScheduleStream can queue it again later.
-                    if (!(stream.F() || !stream.Y()) || (stream.F() && streamFrame != null))
+                    if (!(stream.IsResetting() || !stream.HasDataToSend()) || (stream.IsResetting() && streamFrame != null))
                     {
                         streamsToSend.Add(stream);
                     }
                     else
                     {
-                        pendingStreamIds.Remove(stream.W());
+                        pendingStreamIds.Remove(stream.GetId());
                     }
                 }
             }
@@ -1328,17 +1328,17 @@ namespace CloudStorage
         }
         private void QueueBlockedFrames()
         {
-            if (flowControl.b())
+            if (flowControl.TakeBlocked())
             {
-                EnqueueFrame(new DataBlockedFrame2(flowControl.U()));
+                EnqueueFrame(new DataBlockedFrame2(flowControl.GetBlockedLimit()));
             }
 
             for (int index = 0; index < streamsToSend.Count; index++)
             {
                 QuicStream stream = (QuicStream)streamsToSend[index];
-                if (stream.D().b())
+                if (stream.GetFlowController().TakeBlocked())
                 {
-                    EnqueueFrame(new StreamDataBlockedFrame2(stream.W(), stream.D().U()));
+                    EnqueueFrame(new StreamDataBlockedFrame2(stream.GetId(), stream.GetFlowController().GetBlockedLimit()));
                 }
             }
         }
@@ -1446,7 +1446,7 @@ namespace CloudStorage
                 if (transport != null)
                 {
                     byte[] bytes = sendBuffer.ToArray();
-                    transport.x(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
+                    transport.SendAsync(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
                 }
                 else
                 {
@@ -1641,15 +1641,15 @@ namespace CloudStorage
                 return 0;
             // Sendable bytes are the lesser of the congestion window and the connection flow
             // credit, or 0 while sending is paused.
-            return System.Math.Min(congestion.p(), flowControl.ui());
+            return System.Math.Min(congestion.GetAvailableWindow(), flowControl.GetSendCredit());
         }
         public void OnPacketSent(SentPacketInfo sentPacket)
         {
-            congestion.J(sentPacket.size);
+            congestion.OnPacketSent(sentPacket.size);
         }
         public void OnPacketsAcked(ObjectList2 ackedPackets)
         {
-            congestion.C(ackedPackets);
+            congestion.OnPacketsAcked(ackedPackets);
             for (int index = 0; index < ackedPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)ackedPackets[index];
@@ -1663,10 +1663,10 @@ namespace CloudStorage
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream stream = streams.q(streamFrame.StreamId);
+                            QuicStream stream = streams.GetStream(streamFrame.StreamId);
                             if (stream != null)
                             {
-                                stream.H(streamFrame);
+                                stream.OnFrameAcked(streamFrame);
                             }
                             else
                             {
@@ -1683,7 +1683,7 @@ namespace CloudStorage
         }
         public void OnPacketsLost(ObjectList2 lostPackets)
         {
-            congestion.r(lostPackets);
+            congestion.OnPacketsLost(lostPackets);
             for (int index = 0; index < lostPackets.Count; index++)
             {
                 SentPacketInfo sentPacket = (SentPacketInfo)lostPackets[index];
@@ -1713,11 +1713,11 @@ namespace CloudStorage
                         if (frame is StreamFrame2)
                         {
                             StreamFrame2 streamFrame = (StreamFrame2)frame;
-                            QuicStream stream = streams.q(streamFrame.StreamId);
+                            QuicStream stream = streams.GetStream(streamFrame.StreamId);
                             // A lost frame of a stream that was closed or reset is dropped.
                             if (stream != null)
                             {
-                                stream.r(streamFrame);
+                                stream.OnFrameLost(streamFrame);
                                 ScheduleStream(stream);
                             }
                             else
@@ -1769,7 +1769,7 @@ namespace CloudStorage
         public void DiscardKeys(int level)
         {
             ObjectList2 discarded = ackTracker.DiscardPacketNumberSpace(level);
-            congestion.e(discarded);
+            congestion.OnPacketsDiscarded(discarded);
             // Dropping keys also drops queued packets of that level, walking backwards so removal
             // keeps indices valid.
             for (int index = pendingPackets.Count - 1; !(index < 0); index--)
@@ -1798,19 +1798,19 @@ namespace CloudStorage
         {
             if (!forStream)
             {
-                EnqueueFrame(new MaxDataFrame2(flowControl.uR()));
+                EnqueueFrame(new MaxDataFrame2(flowControl.UpdateReceiveLimit()));
             }
             else
             {
-                QuicStream stream = streams.q(streamId);
-                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.D().uR()));
+                QuicStream stream = streams.GetStream(streamId);
+                EnqueueFrame(new MaxStreamDataFrame2(streamId, stream.GetFlowController().UpdateReceiveLimit()));
             }
         }
         public void ApplyPeerParams()
         {
             peerParams = this.tls.GetPeerParameters();
             LogVerbose("Transport Parameter (Peer): " + peerParams);
-            flowControl.H(peerParams.MaxData);
+            flowControl.RaiseSendLimit(peerParams.MaxData);
             // The idle timeout is the smaller of the two sides' values, even when one side sent 0.
             // It is 0 only when both are 0. Example: peer 30000, local 0 → 0; peer 30000, local
             // 10000 → 10000.
@@ -1824,10 +1824,10 @@ namespace CloudStorage
             }
 
             // Local limits bound incoming streams and peer limits bound the streams we open.
-            streams.g(localParams.MaxStreamsBidi);
-            streams.D(localParams.MaxStreamsUni);
-            streams.x(peerParams.MaxStreamsBidi);
-            streams.o(peerParams.MaxStreamsUni);
+            streams.SetLocalBidiLimit(localParams.MaxStreamsBidi);
+            streams.SetLocalUniLimit(localParams.MaxStreamsUni);
+            streams.SetPeerBidiLimit(peerParams.MaxStreamsBidi);
+            streams.SetPeerUniLimit(peerParams.MaxStreamsUni);
         }
         public void OnHandshakeConfirmed()
         {
@@ -1900,9 +1900,9 @@ namespace CloudStorage
         private void ScheduleStream(QuicStream stream)
         {
             // pendingStreamIds guards streamsToSend against scheduling the same stream twice.
-            if (ObjectHelper.Lookup(pendingStreamIds, stream.W()) == null)
+            if (ObjectHelper.Lookup(pendingStreamIds, stream.GetId()) == null)
             {
-                ObjectHelper.Store(pendingStreamIds, stream.W(), stream.W());
+                ObjectHelper.Store(pendingStreamIds, stream.GetId(), stream.GetId());
                 streamsToSend.Add(stream);
             }
         }

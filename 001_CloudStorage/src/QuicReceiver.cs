@@ -614,7 +614,7 @@ namespace CloudStorage
 		public void LogAckRanges(long[] t)
 		{
 			ObjectList2 ranges = this.ackRanges.l(t);
-			if (this.receiveManager.W.ShouldLogReceived())
+			if (this.receiveManager.connection.ShouldLogReceived())
 			{
 				System.Text.StringBuilder b1 = new System.Text.StringBuilder();
 				b1.Append("Acked Packets: ");
@@ -751,7 +751,7 @@ namespace CloudStorage
 
 		private void LogState(string a)
 		{
-			if (!this.receiveManager.W.ShouldLogReceived())
+			if (!this.receiveManager.connection.ShouldLogReceived())
 			{
 				return;
 			}
@@ -780,8 +780,8 @@ namespace CloudStorage
 		public ReceiveManager(IQuicConnection a)
 		{
 			this.ackStates = new AckState[3];
-			this.W = null;
-			this.W = a;
+			this.connection = null;
+			this.connection = a;
 			this.ackStates[0] = new AckState(this);
 			this.ackStates[1] = new AckState(this);
 			this.ackStates[2] = new AckState(this);
@@ -794,7 +794,7 @@ namespace CloudStorage
 				return;
 			}
 			this.ackStates[a.GetPacketNumberSpace()].OnPacketReceived(a);
-			this.W.GetTls().UpdateLargestPacketNumber(a.GetPacketNumberSpace(), false, this.ackStates[a.GetPacketNumberSpace()].largestReceivedPacket);
+			this.connection.GetTls().UpdateLargestPacketNumber(a.GetPacketNumberSpace(), false, this.ackStates[a.GetPacketNumberSpace()].largestReceivedPacket);
 		}
 
 		public AckFrame2 BuildAckFrameFor(int a, bool c)
@@ -831,7 +831,7 @@ namespace CloudStorage
 
 		public void LogReceiveManager(string a)
 		{
-			this.W.LogDebug("[Receive Manager] " + a);
+			this.connection.LogDebug("[Receive Manager] " + a);
 		}
 	}
 	internal sealed class PacketBuffer2 : ByteReader

@@ -35,7 +35,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The peer raised its limit (MAX_DATA, MAX_STREAM_DATA, transport parameters).</summary>
-		public void H(long limit) {
+		public void RaiseSendLimit(long limit) {
 			if (limit > sendLimit) {
 				sendLimit = limit;
 				if (connection.ShouldLogFlowControl()) connection.LogDebug("[Flow Control] Send limit raised to " + limit);
@@ -43,9 +43,9 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The send credit left (the connection's too, for a stream).</summary>
-		public long ui() {
+		public long GetSendCredit() {
 			long credit = Math.Max(0L, sendLimit - sent);
-			return parent == null ? credit : Math.Min(credit, parent.ui());
+			return parent == null ? credit : Math.Min(credit, parent.GetSendCredit());
 		}
 
 		/// <summary>Counts bytes sent.</summary>
@@ -59,26 +59,26 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True once for each limit that sending ran into (a BLOCKED frame is due).</summary>
-		public bool b() {
+		public bool TakeBlocked() {
 			if (blockedReported) return false;
 			blockedReported = true;
 			return true;
 		}
 		/// <summary>The limit that sending is blocked at.</summary>
-		public long U() { return sendLimit; }
+		public long GetBlockedLimit() { return sendLimit; }
 
 		/// <summary>Counts bytes received; once half the window is used, a MAX_STREAM_DATA (MAX_DATA) frame gives more.</summary>
-		public void uB(long count) {
+		public void OnReceived(long count) {
 			received += count;
-			if (parent != null) parent.uB(count);
-			if (x()) connection.QueueFlowBlocked(streamId >= 0, streamId);
+			if (parent != null) parent.OnReceived(count);
+			if (IsWindowUpdateDue()) connection.QueueFlowBlocked(streamId >= 0, streamId);
 		}
 
 		/// <summary>True when half the window given to the peer is used.</summary>
-		public bool x() { return receiveLimit - received < window / 2; }
+		public bool IsWindowUpdateDue() { return receiveLimit - received < window / 2; }
 
 		/// <summary>Gives the peer a new window from what has come in (doubling the window up to its maximum).</summary>
-		public long uR() {
+		public long UpdateReceiveLimit() {
 			if (window * 2 <= maxWindow) window *= 2;
 			receiveLimit = received + window;
 			if (connection.ShouldLogFlowControl()) connection.LogDebug("[Flow Control] Receive limit moved to " + receiveLimit);
@@ -92,7 +92,7 @@ namespace CloudStorage {
 			: base(connection, null, -1, 0, initialMaxData, maxReceiveWindow) {
 		}
 		/// <summary>True when the window given to the peer is due for an update.</summary>
-		public bool T() { return x(); }
+		public bool IsMaxDataDue() { return IsWindowUpdateDue(); }
 	}
 
 	/// <summary>
@@ -110,11 +110,11 @@ namespace CloudStorage {
 
 		public LossDetector(IQuicConnection connection) { this.connection = connection; }
 
-		public long p() { return congestionWindow - bytesInFlight; }
+		public long GetAvailableWindow() { return congestionWindow - bytesInFlight; }
 
-		public void J(int size) { bytesInFlight += size; }
+		public void OnPacketSent(int size) { bytesInFlight += size; }
 
-		public void C(ObjectList2 acked) {
+		public void OnPacketsAcked(ObjectList2 acked) {
 			for (int i = 0; i < acked.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)acked[i];
 				if (!info.inFlight) continue;
@@ -126,7 +126,7 @@ namespace CloudStorage {
 			Log("acked");
 		}
 
-		public void r(ObjectList2 lost) {
+		public void OnPacketsLost(ObjectList2 lost) {
 			long latest = 0;
 			for (int i = 0; i < lost.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)lost[i];
@@ -142,7 +142,7 @@ namespace CloudStorage {
 			Log("lost");
 		}
 
-		public void e(ObjectList2 discarded) {
+		public void OnPacketsDiscarded(ObjectList2 discarded) {
 			for (int i = 0; i < discarded.Count; i++) {
 				SentPacketInfo info = (SentPacketInfo)discarded[i];
 				if (info.inFlight) bytesInFlight = Math.Max(0, bytesInFlight - info.size);
@@ -189,19 +189,19 @@ namespace CloudStorage {
 			}
 		}
 
-		public long W() { return id; }
-		public FlowController D() { return flow; }
+		public long GetId() { return id; }
+		public FlowController GetFlowController() { return flow; }
 		private bool IsUnidirectional() { return (id & 2) != 0; }
 		private bool IsLocal() { return (id & 1) == (connection.IsClient() ? 0 : 1); }
 
 		/// <summary>The stream's kind (RFC 9000 2.1): 0 client bidirectional, 1 server bidirectional, 2 client
 		/// unidirectional, 3 server unidirectional.</summary>
-		public int U() { return (int)(id & 3); }
+		public int GetStreamType() { return (int)(id & 3); }
 		/// <summary>True once the peer's data has all come (FIN) or the peer reset the stream.</summary>
-		public bool GM() { return receiveClosed; }
+		public bool IsReceiveClosed() { return receiveClosed; }
 
 		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. r() is the count taken.</summary>
-		public void C(byte[] data, int offset, int length, bool fin) {
+		public void Write(byte[] data, int offset, int length, bool fin) {
 			if (finQueued || resetting) throw new ApiException(202, "The stream " + id + " is closed for sending.");
 			// The caller's thread queues, the sender's thread takes (T).
 			lock (unsent) {
@@ -215,27 +215,27 @@ namespace CloudStorage {
 				if (fin && lastAccepted == length) finQueued = true;
 			}
 		}
-		public int r() { return lastAccepted; }
+		public int GetAcceptedCount() { return lastAccepted; }
 
 		/// <summary>Closes the sending side with an error code (RESET_STREAM).</summary>
-		public void C(long errorCode) {
+		public void Reset(long errorCode) {
 			resetting = true;
 			resetCode = errorCode;
 		}
 
 		/// <summary>True while the sending side is open (no FIN sent, no reset): closing it needs a RESET_STREAM.</summary>
-		public bool GY() { return !resetting && !finSent; }
+		public bool IsSendOpen() { return !resetting && !finSent; }
 		/// <summary>True when the stream is being reset.</summary>
-		public bool F() { return resetting; }
+		public bool IsResetting() { return resetting; }
 		/// <summary>True while queued data waits to be sent.</summary>
-		public bool GT() { return unsent.Length > 0 || lost.Count > 0; }
+		public bool HasQueuedData() { return unsent.Length > 0 || lost.Count > 0; }
 		/// <summary>True when there is send buffer room.</summary>
-		public bool Z() { return unsent.Length < SendBufferSize; }
+		public bool HasBufferRoom() { return unsent.Length < SendBufferSize; }
 		/// <summary>True while something (data or the FIN) is left to send.</summary>
-		public bool Y() { return GT() || (finQueued && !finSent); }
+		public bool HasDataToSend() { return HasQueuedData() || (finQueued && !finSent); }
 
 		/// <summary>The next STREAM frame that fits in room bytes: lost data first, then new data within flow credit.</summary>
-		public StreamFrame2 T(int room) {
+		public StreamFrame2 TakeFrame(int room) {
 			if (resetting) return null;
 			int header = 1 + 8 + 8 + 4;
 			if (lost.Count > 0) {
@@ -249,7 +249,7 @@ namespace CloudStorage {
 				lost[0] = new StreamFrame2(id, again.StreamOffset + fit, again.Data.Length - fit, StringUtil2.Copy(again.Data, fit, again.Data.Length - fit), again.IsFinished());
 				return new StreamFrame2(id, again.StreamOffset, fit, StringUtil2.Copy(again.Data, 0, fit), false);
 			}
-			long credit = flow.ui();
+			long credit = flow.GetSendCredit();
 			byte[] data;
 			bool fin;
 			lock (unsent) {
@@ -270,38 +270,38 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The frames that close a stream being reset.</summary>
-		public ObjectList2 M() {
+		public ObjectList2 GetResetFrames() {
 			ObjectList2 closing = new ObjectList2();
 			closing.Add(new ResetStreamFrame2(id, resetCode, sendOffset));
 			return closing;
 		}
 
 		/// <summary>A STREAM frame of this stream was acknowledged.</summary>
-		public void H(StreamFrame2 frame) {
+		public void OnFrameAcked(StreamFrame2 frame) {
 			ackedBytes += frame.Data.Length;
 		}
 
 		/// <summary>A STREAM frame of this stream was lost: it is sent again.</summary>
-		public void r(StreamFrame2 frame) {
+		public void OnFrameLost(StreamFrame2 frame) {
 			if (!resetting) lost.Add(frame);
 		}
 
 		/// <summary>The peer reset its sending side.</summary>
-		public void p(ResetStreamFrame2 reset) {
+		public void OnPeerReset(ResetStreamFrame2 reset) {
 			finalSize = reset.FinalSize;
 			receiveClosed = true;
 			outOfOrder.Clear();
 		}
 
 		/// <summary>The peer asked this side to stop sending: the stream is reset with its code.</summary>
-		public void K(StopSendingFrame2 stop) {
+		public void OnStopSending(StopSendingFrame2 stop) {
 			lock (unsent) unsent.SetLength(0);
 			lost.Clear();
-			C(stop.AppErrorCode);
+			Reset(stop.AppErrorCode);
 		}
 
 		/// <summary>Takes a STREAM frame; gives the bytes that are now in order (null when none).</summary>
-		public byte[] e(StreamFrame2 frame) {
+		public byte[] Receive(StreamFrame2 frame) {
 			long offset = frame.StreamOffset < 0 ? 0 : frame.StreamOffset;
 			if (frame.IsFinished()) finalSize = offset + frame.Data.Length;
 			if (offset > receiveOffset) {
@@ -349,7 +349,7 @@ namespace CloudStorage {
 		public StreamManager(IQuicConnection connection) { this.connection = connection; }
 
 		/// <summary>Opens a stream of this side (null when the peer's limit is reached).</summary>
-		public QuicStream C(bool bidirectional, bool isClient) {
+		public QuicStream OpenLocalStream(bool bidirectional, bool isClient) {
 			long count = bidirectional ? openedBidi : openedUni;
 			if (count >= (bidirectional ? peerBidiLimit : peerUniLimit)) return null;
 			long streamId = count * 4 + (bidirectional ? 0 : 2) + (isClient ? 0 : 1);
@@ -358,7 +358,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Opens a stream that the peer started (null beyond this side's limit).</summary>
-		public QuicStream l(long streamId) {
+		public QuicStream OpenPeerStream(long streamId) {
 			long limit = (streamId & 2) == 0 ? localBidiLimit : localUniLimit;
 			if (streamId / 4 >= limit) return null;
 			QuicStream stream = Add(streamId);
@@ -373,13 +373,13 @@ namespace CloudStorage {
 			return stream;
 		}
 
-		public QuicStream q(long streamId) { return (QuicStream)streams[streamId]; }
+		public QuicStream GetStream(long streamId) { return (QuicStream)streams[streamId]; }
 
 		/// <summary>True for a stream that existed and was removed.</summary>
-		public bool F(long streamId) { return removed.Contains(streamId); }
+		public bool WasRemoved(long streamId) { return removed.Contains(streamId); }
 
-		public void I(long streamId) {
-			QuicStream stream = q(streamId);
+		public void Remove(long streamId) {
+			QuicStream stream = GetStream(streamId);
 			if (stream == null) return;
 			streams.Remove(streamId);
 			removed.Add(streamId);
@@ -389,35 +389,35 @@ namespace CloudStorage {
 		}
 
 		/// <summary>The open streams.</summary>
-		public ObjectList2 M() {
+		public ObjectList2 GetStreams() {
 			ObjectList2 list = new ObjectList2();
 			for (int i = 0; i < order.Count; i++) list.Add(order[i]);
 			return list;
 		}
 
 		/// <summary>Drops every stream (the connection closes).</summary>
-		public void x() {
+		public void Clear() {
 			streams.Clear();
 			order.Clear();
 			removed.Clear();
 		}
 
 		/// <summary>The peer's bidirectional limit (MAX_STREAMS 0x12).</summary>
-		public void x(long limit) { peerBidiLimit = limit; }
-		public long n() { return peerBidiLimit; }
+		public void SetPeerBidiLimit(long limit) { peerBidiLimit = limit; }
+		public long GetPeerBidiLimit() { return peerBidiLimit; }
 		/// <summary>The peer's unidirectional limit (MAX_STREAMS 0x13).</summary>
-		public void o(long limit) { peerUniLimit = limit; }
-		public long D() { return peerUniLimit; }
+		public void SetPeerUniLimit(long limit) { peerUniLimit = limit; }
+		public long GetPeerUniLimit() { return peerUniLimit; }
 		/// <summary>This side's limits for the streams the peer opens.</summary>
-		public void g(int limit) { localBidiLimit = limit; }
-		public void D(long limit) { localUniLimit = limit; }
+		public void SetLocalBidiLimit(int limit) { localBidiLimit = limit; }
+		public void SetLocalUniLimit(long limit) { localUniLimit = limit; }
 	}
 
 	/// <summary>How a server-side connection sends its datagrams (through its listener's socket).</summary>
 	internal sealed class ConnectionOptions {
 		private readonly Func<byte[], string, int, Task> send;
 		public ConnectionOptions(Func<byte[], string, int, Task> send) { this.send = send; }
-		public Task x(byte[] data, string host, int port) { return send(data, host, port); }
+		public Task SendAsync(byte[] data, string host, int port) { return send(data, host, port); }
 	}
 }
 
@@ -428,7 +428,7 @@ namespace CloudStorage {
 		internal void OnPacketRemoved(SentPacketInfo info) {
 			ObjectList2 removed = new ObjectList2();
 			removed.Add(info);
-			lossDetector.e(removed);
+			lossDetector.OnPacketsDiscarded(removed);
 		}
 	}
 
@@ -439,6 +439,6 @@ namespace CloudStorage {
 
 	internal sealed partial class ReceiveManager {
 		/// <summary>The connection whose received packets this acknowledges.</summary>
-		internal IQuicConnection W;
+		internal IQuicConnection connection;
 	}
 }
