@@ -18,11 +18,11 @@ namespace CloudStorage {
 				bun = Cd();
 			}
 			short SelectedId = Reader.ReadInt16();
-			bun.iik = SelectedId;
+			bun.OfferedVersion = SelectedId;
 			short KeyShareResult = await Ip(SelectedId);
 			SelectedId = KeyShareResult;
-			bun.iij = SelectedId;
-			bun.C = Reader.ReadBytes(32);
+			bun.Version = SelectedId;
+			bun.ClientRandom = Reader.ReadBytes(32);
 			byte[] SessionId = Reader.ReadBytes(Reader.ReadUInt8());
 			SessionTicket ResumedSession = IL(SessionId);
 			if (ResumedSession != null)
@@ -80,12 +80,12 @@ namespace CloudStorage {
 							int GroupCode = (int)SupportedGroupList[GroupIndex];
 							SelectedId = (short)(GroupCode & 0xFFFF);
 							try {
-								if (!(CryptoUtils.a(SelectedId) && U())) {
+								if (!(CryptoUtils.IsTls13Version(SelectedId) && U())) {
 									short NegotiatedVersion = await Ip(SelectedId);
 									SelectedId = NegotiatedVersion;
 								}
-								bvp = CryptoUtils.a(SelectedId);
-								bun.iij = SelectedId;
+								bvp = CryptoUtils.IsTls13Version(SelectedId);
+								bun.Version = SelectedId;
 								break;
 							}
 							catch (Exception ex) {
@@ -208,7 +208,7 @@ namespace CloudStorage {
 			v(SupportedCipherNames, SignatureNames, CertificateTypes, CertificateNames, CertificateSubjects, CertificateKeys);
 			if (CertificateNames[0] != null && CertificateSubjects[0] != null && CertificateKeys[0] != null && (CertificateTypes[0] != bur.StoreType() || !CertificateNames[0].Equals(CertificateHash) || !CertificateSubjects[0].Equals(bur.StorePassword()) || !CertificateKeys[0].Equals(bur.SubjectName()))) {
 				bur = new CertificateHandle(CertificateTypes[0], CertificateNames[0], CertificateSubjects[0], CertificateKeys[0]);
-				bun.iip = bur;
+				bun.LocalCertificate = bur;
 				ReportSslStatus("The certificate is changed in the event SSLConnectionRequest.");
 			}
 			int ServerSignatureScheme = 0;
@@ -220,19 +220,19 @@ namespace CloudStorage {
 					int ClientSignatureScheme = (int)SignatureAlgorithms[ServerSignatureIndex];
 					for (int ServerSignatureInnerIndex = 0; ServerSignatureInnerIndex < ServerSignatureList.Count; ServerSignatureInnerIndex++) {
 						if (ClientSignatureScheme == (int)ServerSignatureList[ServerSignatureInnerIndex]) {
-							bun.iiu = ClientSignatureScheme;
+							bun.PeerSignatureScheme = ClientSignatureScheme;
 							ServerSignatureScheme = ClientSignatureScheme;
 							break;
 						}
 					}
 					if (ServerSignatureScheme != 0) {
-						bun.Q = ServerSignatureScheme;
+						bun.LocalSignatureScheme = ServerSignatureScheme;
 						break;
 					}
 				}
 				if (bvj) {
-					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.SchemeName(bun.iiu));
-					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(bun.Q));
+					LogMessage("Selected Tls13_PeerSignatureScheme:" + HostNameMatcher.SchemeName(bun.PeerSignatureScheme));
+					LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(bun.LocalSignatureScheme));
 				}
 				ServerSignatureList = null;
 			}
@@ -255,14 +255,14 @@ namespace CloudStorage {
 			if (bvp && CipherSuite.fT() != 772) {
 				bvp = false;
 				SelectedId = (short)(CipherSuite.fT() & 0xFFFF);
-				bun.iij = SelectedId;
+				bun.Version = SelectedId;
 			}
 			ReportSslStatus(IS(SelectedId));
 			ReportSslStatus("Selected Cipher Suite: " + CipherSuite);
 			// For the older versions 771 and 770, a fixed marker is copied into the last bytes of
 			// bun.iim. This happens only when U() holds and the selected version is not one
 			// CryptoUtils.a accepts.
-			if (U() && !CryptoUtils.a(SelectedId) && !bvp) {
+			if (U() && !CryptoUtils.IsTls13Version(SelectedId) && !bvp) {
 				byte[] CipherKeyMaterial = null;
 				if (SelectedId == 771) {
 					CipherKeyMaterial = HostNameMatcher.DowngradeToTls12;
@@ -272,7 +272,7 @@ namespace CloudStorage {
 				if (CipherKeyMaterial != null) {
 					// The marker is right-aligned. For example, with a 32-byte iim and an 8-byte
 					// marker, bytes 24 to 31 are overwritten.
-					Array.Copy(CipherKeyMaterial, 0, bun.iim, bun.iim.Length - CipherKeyMaterial.Length, CipherKeyMaterial.Length);
+					Array.Copy(CipherKeyMaterial, 0, bun.ServerRandom, bun.ServerRandom.Length - CipherKeyMaterial.Length, CipherKeyMaterial.Length);
 				}
 				CipherKeyMaterial = null;
 			}
@@ -303,14 +303,14 @@ namespace CloudStorage {
 					// bun.iiw records that a retry was already sent, so a second miss ends in an
 					// alert instead of another retry.
 					if (MatchedGroups.Count > 0 && !bun.iiw) {
-						bun.J = SessionId;
+						bun.SessionId = SessionId;
 						bun.iir.H(CipherSuite);
 						bun.iir.S(CompressionMethod);
 						bun.Vy();
 						// Replaces the transcript with a synthetic message of type 254. It has a
 						// zero 24-bit length prefix followed by the transcript hash, so the
 						// retried ClientHello hashes onto it.
-						byte[] KeyShareBytes = bun.q(bup.GetArray());
+						byte[] KeyShareBytes = bun.HashTranscript(bup.GetArray());
 						bup.ResetBuffer();
 						bup.WriteUInt8(254);
 						bup.Write(new byte[2]);
@@ -363,7 +363,7 @@ namespace CloudStorage {
 			if (!bvp && ResumedSession == null) {
 				SessionId = CB();
 			}
-			bun.J = SessionId;
+			bun.SessionId = SessionId;
 			bun.iir.H(CipherSuite);
 			bun.iir.S(CompressionMethod);
 			bun.c.H(CipherSuite);
@@ -381,8 +381,8 @@ namespace CloudStorage {
 			Request = ja(2);
 			Request.WriteUInt16(771);
 			Request.Write(HostNameMatcher.HelloRetryRequestRandom);
-			Request.WriteUInt8(Handshake.J.Length);
-			Request.Write(Handshake.J);
+			Request.WriteUInt8(Handshake.SessionId.Length);
+			Request.Write(Handshake.SessionId);
 			Request.WriteUInt16(GroupCode);
 			Request.WriteUInt8(Handshake.iir.g());
 			ByteReader Extensions = new ByteReader();
@@ -391,7 +391,7 @@ namespace CloudStorage {
 			Extensions.WriteUInt16(KeyShareGroup);
 			Extensions.WriteUInt16(43);
 			Extensions.WriteUInt16(2);
-			Extensions.WriteInt16(Handshake.iij);
+			Extensions.WriteInt16(Handshake.Version);
 			Request.WriteUInt16(Extensions.GetLength());
 			Request.Write(Extensions.ToArray());
 			await jQ(Request);

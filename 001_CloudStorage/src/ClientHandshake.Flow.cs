@@ -65,12 +65,12 @@ namespace CloudStorage
                 // A fresh session object is created here, so the requested version is recorded on
                 // it before the engine picks the version to use.
                 Engine.bun = Engine.Cd();
-                Engine.bun.iik = ClientVersion;
+                Engine.bun.OfferedVersion = ClientVersion;
                 KeyVersion = await Engine.Ip(ClientVersion);
                 // From here on the version chosen by the engine replaces the one the client asked
                 // for.
                 ClientVersion = KeyVersion;
-                Engine.bun.iij = ClientVersion;
+                Engine.bun.Version = ClientVersion;
                 // Each cipher entry in this hello form takes 3 bytes, so the byte length is
                 // divided by 3; for example 30 bytes gives 10 entries. A length that is not a
                 // multiple of 3 drops the remainder.
@@ -125,8 +125,8 @@ namespace CloudStorage
                 }
                 // The session takes its first secret and the 32-byte challenge only after the
                 // challenge has been normalised above.
-                Engine.bun.J = SecretA;
-                Engine.bun.C = Challenge;
+                Engine.bun.SessionId = SecretA;
+                Engine.bun.ClientRandom = Challenge;
                 Engine.bun.iir.H(CipherSuiteInfo);
                 Engine.bun.c.H(CipherSuiteInfo);
                 Engine.bun.iir.S(0);
@@ -279,7 +279,7 @@ namespace CloudStorage
                 // With a ticket the resumed flow is taken and the full exchange below is skipped.
                 if (Ticket != null)
                 {
-                    Engine.bun.iil = Ticket.q();
+                    Engine.bun.MasterSecret = Ticket.q();
                     Engine.l = true;
                     Engine.IC(Engine.bun);
                     await Engine.pr();
@@ -411,11 +411,11 @@ namespace CloudStorage
                 // RemainingLength tracks the bytes of this message still unread; each field read
                 // subtracts its size so a positive value at the end means extensions follow.
                 RemainingLength -= 2;
-                Engine.bun.iim = Input.ReadBytes(32);
-                Engine.cQ("ServerRandom", Engine.bun.iim);
+                Engine.bun.ServerRandom = Input.ReadBytes(32);
+                Engine.cQ("ServerRandom", Engine.bun.ServerRandom);
                 // A server random equal to this marker turns the message into a retry request; a
                 // second one in the same session is refused.
-                if (StringUtil2.BytesEqual(Engine.bun.iim, HostNameMatcher.HelloRetryRequestRandom))
+                if (StringUtil2.BytesEqual(Engine.bun.ServerRandom, HostNameMatcher.HelloRetryRequestRandom))
                 {
                     if (Engine.bun.iiw)
                     {
@@ -425,7 +425,7 @@ namespace CloudStorage
                     Engine.bun.iiw = true;
                 }
                 RemainingLength -= 32;
-                Engine.bun.iij = Version;
+                Engine.bun.Version = Version;
                 SessionId = null;
                 // Value 771 is major 3, minor 3; in that case an extension may carry the real
                 // version, which then replaces the one read from the fixed header.
@@ -437,11 +437,11 @@ namespace CloudStorage
                         // The list holds ints, so the chosen version is masked to its low 16 bits
                         // before narrowing to short.
                         Version = (short)(VersionList[0] & 65535);
-                        Engine.bun.iij = Version;
+                        Engine.bun.Version = Version;
                     }
                     VersionList = null;
                 }
-                Engine.bvp = CryptoUtils.a(Version);
+                Engine.bvp = CryptoUtils.IsTls13Version(Version);
                 if (Engine.bvp)
                 {
                     VersionSupported = false;
@@ -460,8 +460,8 @@ namespace CloudStorage
                     Engine.ReportSslStatus(ClientHandshake.IS(Version));
                     // The session id is a one-byte length followed by that many bytes, so it costs
                     // its length plus 1.
-                    Engine.bun.J = Input.ReadBytes(Input.ReadUInt8());
-                    RemainingLength -= Engine.bun.J.Length + 1;
+                    Engine.bun.SessionId = Input.ReadBytes(Input.ReadUInt8());
+                    RemainingLength -= Engine.bun.SessionId.Length + 1;
                     CipherSuiteId = Input.ReadInt16();
                     RemainingLength -= 2;
                     CipherSuiteSupported = false;
@@ -519,7 +519,7 @@ namespace CloudStorage
                                         {
                                             await Engine.c(50, "Cannot find a matching group id in HELLO_RETRY_REQUEST, the selected groupid is: " + GroupIdValue);
                                         }
-                                        Engine.bun.iix = GroupIdValue;
+                                        Engine.bun.RetryGroup = GroupIdValue;
                                         GroupNames = null;
                                     }
                                     else
@@ -557,7 +557,7 @@ namespace CloudStorage
                                     await Engine.c(47, "Unsupported EXT_PRE_SHARED_KEY.");
                                     break;
                                 case 44:
-                                    Engine.bun.A = Input.ReadBytes(Input.ReadInt16());
+                                    Engine.bun.RetryCookie = Input.ReadBytes(Input.ReadInt16());
                                     break;
                                 default:
                                     // Unknown extensions are skipped by reading and discarding
@@ -579,7 +579,7 @@ namespace CloudStorage
                     }
                     if (HelloRetryRequested)
                     {
-                        Engine.bun.J = null;
+                        Engine.bun.SessionId = null;
                         Engine.bun.Vy();
                         Record = Engine.bup.GetArray();
                         // The split point is where this message starts within the transcript
@@ -589,7 +589,7 @@ namespace CloudStorage
                         // Everything before this message is reduced and written back as a single
                         // synthetic message of type 254 with a 3-byte length, followed by the
                         // retry message bytes unchanged.
-                        EncryptedRecord = Engine.bun.q(Engine.bup.CopyRange(0, RecordSplit));
+                        EncryptedRecord = Engine.bun.HashTranscript(Engine.bup.CopyRange(0, RecordSplit));
                         Engine.bup.ResetBuffer();
                         Engine.bup.WriteUInt8(254);
                         Engine.bup.Write(new byte[2]);
@@ -626,12 +626,12 @@ namespace CloudStorage
                     }
                     if (DowngradeMarker != null)
                     {
-                        SignatureOffset = Engine.bun.iim.Length - DowngradeMarker.Length;
+                        SignatureOffset = Engine.bun.ServerRandom.Length - DowngradeMarker.Length;
                         // The comparison runs from the last byte backwards; MarkerIndex below zero
                         // means every byte matched.
                         for (MarkerIndex = DowngradeMarker.Length - 1; MarkerIndex >= 0; MarkerIndex--)
                         {
-                            if (DowngradeMarker[MarkerIndex] != Engine.bun.iim[SignatureOffset + MarkerIndex])
+                            if (DowngradeMarker[MarkerIndex] != Engine.bun.ServerRandom[SignatureOffset + MarkerIndex])
                             {
                                 break;
                             }
@@ -652,7 +652,7 @@ namespace CloudStorage
                 CompressionFlag = Input.ReadUInt8();
                 // Three bytes: two for the cipher suite and one for the compression flag.
                 RemainingLength -= 3;
-                Engine.bun.J = SessionId;
+                Engine.bun.SessionId = SessionId;
                 Engine.bun.iir.v(NegotiatedCipher);
                 Engine.bun.iir.S(CompressionFlag);
                 Engine.bun.c.v(NegotiatedCipher);
@@ -663,7 +663,7 @@ namespace CloudStorage
                     ExtensionLength = Input.ReadInt16();
                     Engine.S(Input, ExtensionLength);
                 }
-                Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.iij));
+                Engine.ReportSslStatus(ClientHandshake.IS(Engine.bun.Version));
                 Engine.ReportSslStatus("Selected " + Engine.bun.iir.J + " cipher suite");
                 Engine.buo = 1;
                 Engine.l = false;
@@ -678,11 +678,11 @@ namespace CloudStorage
                         // Value 772 is major 3, minor 4; the random and secret are written out
                         // only for versions below that and only when the output target is
                         // non-empty.
-                        if (Engine.bvn.Length > 0 && Engine.bun.iij != 772)
+                        if (Engine.bvn.Length > 0 && Engine.bun.Version != 772)
                         {
-                            Engine.AppendToLog("CLIENT_RANDOM", Engine.bun.C, Engine.bun.iil);
+                            Engine.AppendToLog("CLIENT_RANDOM", Engine.bun.ClientRandom, Engine.bun.MasterSecret);
                         }
-                        if (Engine.bum == null) Engine.bum = Engine.bun; else Engine.bum.D(Engine.bun);
+                        if (Engine.bum == null) Engine.bum = Engine.bun; else Engine.bum.CopyFrom(Engine.bun);
                         Engine.l = true;
                         Engine.ReportSslStatus("Resuming previous SSL session.");
                     }

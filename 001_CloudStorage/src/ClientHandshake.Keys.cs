@@ -4,7 +4,7 @@ namespace CloudStorage {
         private void DeriveHandshakeSecrets() {
             // Cleared first so that, unless it is set again before the check below, the early
             // secret is extracted from the zero block.
-            SecurityContext.d = null;
+            SecurityContext.Psk = null;
             SecurityContext.j.uE();
             byte[] sharedSecret = SecurityContext.j.uX();
             LogHexDump("dhSecret", sharedSecret);
@@ -13,14 +13,14 @@ namespace CloudStorage {
             // The zero block has hash length, e.g. 32 bytes when T() is 32. It stands in for a
             // missing PSK and is also the input for the master-secret extract.
             byte[] zeros = new byte[suite.T()];
-            if (SecurityContext.d == null) {
-                SecurityContext.d = zeros;
+            if (SecurityContext.Psk == null) {
+                SecurityContext.Psk = zeros;
             }
-            LogHexDump("PSK", SecurityContext.d);
-            byte[] earlySecret = CipherSuiteNames.l(suite.fj(), SecurityContext.d, zeros);
+            LogHexDump("PSK", SecurityContext.Psk);
+            byte[] earlySecret = CipherSuiteNames.l(suite.fj(), SecurityContext.Psk, zeros);
             // Key-log lines are written only when KeyLogFile is non-empty, each tagged with the
             // client random C.
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.C, earlySecret);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.ClientRandom, earlySecret);
             LogHexDump("Tls13_EarlySecret", earlySecret);
             byte[] emptyHash = HashFactory.b(suite.fI()).ComputeHash(CharsetHolder.awa);
             LogHexDump("h0", emptyHash);
@@ -34,13 +34,13 @@ namespace CloudStorage {
             if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.ToArray());
             // The transcript is hashed as it stands now. No later handshake message may be
             // appended before this point, or both handshake traffic secrets change.
-            byte[] transcriptHash = SecurityContext.q(HandshakeMessages.ToArray());
+            byte[] transcriptHash = SecurityContext.HashTranscript(HandshakeMessages.ToArray());
             LogHexDump("h2", transcriptHash);
             ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ClientHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ClientHandshakeTrafficSecret);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ClientHandshakeTrafficSecret);
             LogHexDump("Tls13_ClientHandshakeTrafficSecret", ClientHandshakeTrafficSecret);
             ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
-            if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.C, ServerHandshakeTrafficSecret);
+            if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
             // Key length comes from p() and IV length from x(), both with an empty context.
             byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
@@ -53,21 +53,21 @@ namespace CloudStorage {
             LogHexDump("Tls13_ServerHandshakeIV", serverIv);
             byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             // Extracting with the zero block gives the master secret.
-            SecurityContext.iil = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
-            LogHexDump("MasterSecret", SecurityContext.iil);
-            SecurityContext.U(clientKey, clientIv);
-            SecurityContext.b(serverKey, serverIv);
+            SecurityContext.MasterSecret = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
+            LogHexDump("MasterSecret", SecurityContext.MasterSecret);
+            SecurityContext.SetClientKey(clientKey, clientIv);
+            SecurityContext.SetServerKey(serverKey, serverIv);
             // Finished keys have hash length and use the same empty context as the keys and IVs.
             byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("client_finished_key", clientFinishedKey);
             byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("server_finished_key", serverFinishedKey);
-            SecurityContext.T(clientFinishedKey, serverFinishedKey);
-            SecurityContext.l(clientIv, serverIv);
+            SecurityContext.SetMacKeys(clientFinishedKey, serverFinishedKey);
+            SecurityContext.SetStaticIvs(clientIv, serverIv);
             SecurityContext.iir.v();
             SecurityContext.c.v();
             // The first context becomes PreviousContext; later ones are passed to its D.
-            if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.D(SecurityContext);
+            if (PreviousContext == null) PreviousContext = SecurityContext; else PreviousContext.CopyFrom(SecurityContext);
         }
 
         private void ParseApplicationProtocols(ByteReader reader, int length) {
@@ -143,15 +143,15 @@ namespace CloudStorage {
             int encryptedLength = length;
             // When SecurityContext.uX() holds, the ciphertext carries a two-byte length prefix.
             // Otherwise the whole body of length bytes is the ciphertext.
-            if (SecurityContext.uX()) {
+            if (SecurityContext.IsTls10To12()) {
                 encryptedLength = reader.ReadInt16();
             }
             byte[] encrypted = reader.ReadBytes(encryptedLength);
-            byte[] preMasterSecret = SecurityContext.U(encrypted);
+            byte[] preMasterSecret = SecurityContext.DecryptPreMaster(encrypted);
             // The expected bytes come from iik. For 771 (0x0303), both majorVersion and
             // minorVersion are 3.
-            short majorVersion = (byte) (SecurityContext.iik >> 8);
-            short minorVersion = (byte) (SecurityContext.iik & 255);
+            short majorVersion = (byte) (SecurityContext.OfferedVersion >> 8);
+            short minorVersion = (byte) (SecurityContext.OfferedVersion & 255);
             // A wrong version in the first two bytes does not abort here. A random 48-byte secret
             // replaces it, so the handshake goes on and the failure shows up later, when the two
             // sides' master secrets differ.
@@ -171,7 +171,7 @@ namespace CloudStorage {
                 SecurityContext.j.uj(publicKey);
             }
             else {
-                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
+                if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide DH keys");
                 throw new ApiException(278, "Certificates with Fixed Diffie-Hellman keys not supported at this time");
             }
             byte[] preMasterSecret = SecurityContext.j.uQ();
@@ -190,7 +190,7 @@ namespace CloudStorage {
                 SecurityContext.j.uj(publicKey);
             }
             else {
-                if (SecurityContext.iin == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
+                if (SecurityContext.PeerCertificate == null) throw new ApiException(276, "Client has no certificate and didn't provide ECDH keys");
                 throw new ApiException(278, "Certificates with Fixed Elliptic Curve Diffie-Hellman keys not supported at this time");
             }
             byte[] preMasterSecret;
@@ -207,11 +207,11 @@ namespace CloudStorage {
 
         private ByteReader BuildClientHello() {
             ByteReader hello = this.CreateEmptyRecord(1);
-            hello.WriteInt16(SecurityContext.iik);
-            hello.Write(SecurityContext.C);
-            if (SecurityContext.J != null) {
-                hello.WriteUInt8(SecurityContext.J.Length);
-                hello.Write(SecurityContext.J);
+            hello.WriteInt16(SecurityContext.OfferedVersion);
+            hello.Write(SecurityContext.ClientRandom);
+            if (SecurityContext.SessionId != null) {
+                hello.WriteUInt8(SecurityContext.SessionId.Length);
+                hello.Write(SecurityContext.SessionId);
             }
             else {
                 hello.WriteUInt8(0);
@@ -290,7 +290,7 @@ namespace CloudStorage {
                     // With iiw set, PreferredKeyGroups is ignored and only the group equal to
                     // SecurityContext.iix gets a key share.
                     if (SecurityContext.iiw) {
-                        sendShare = groupId == SecurityContext.iix;
+                        sendShare = groupId == SecurityContext.RetryGroup;
                     }
                     if (sendShare) {
                         KeyExchange keyExchange; IKeyExchange ecdh;
@@ -322,8 +322,8 @@ namespace CloudStorage {
                 this.WriteExtension(extensions, 51, keyShares.ToArray(), 2);
                 // 44 is sent only with iiw set and SecurityContext.A present, as raw bytes behind
                 // a two-byte length.
-                if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.A != null) {
-                    this.WriteExtension(extensions, 44, SecurityContext.A, 2);
+                if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.RetryCookie != null) {
+                    this.WriteExtension(extensions, 44, SecurityContext.RetryCookie, 2);
                 }
                 ByteReader pskModes = new ByteReader();
                 // A single mode, value 1, behind a one-byte list length.
@@ -418,9 +418,9 @@ namespace CloudStorage {
         private void RestoreHandshakeState(TlsContext context) {
             context.iir.v(context.iir.J.fW());
             context.c.v(context.c.J.fW());
-            context.U(context.O, context.iit);
-            context.b(context.f, context.W);
-            context.l(context.iit, context.W);
+            context.SetClientKey(context.ClientTrafficKey, context.ClientTrafficIv);
+            context.SetServerKey(context.ServerTrafficKey, context.ServerTrafficIv);
+            context.SetStaticIvs(context.ClientTrafficIv, context.ServerTrafficIv);
             context.iir.v();
             context.c.v();
         }
@@ -430,28 +430,28 @@ namespace CloudStorage {
         }
 
         private byte[] ComputeVerifyData(TlsContext context, byte[] senderLabel, bool fromClient) {
-            byte[] masterSecret = context.iil;
+            byte[] masterSecret = context.MasterSecret;
             byte[] messages = GetHandshakeBytes();
             LogHexDump("masterSecret", masterSecret);
             LogHexDump("data for hsMessages", messages);
             // Three paths: a combined MD5/SHA-1 digest, a value from the sending side's suite over
             // the transcript hash, or PreviousContext.S over the transcript hash.
-            if (context.uQ()) {
+            if (context.IsSsl3()) {
                 return ComputeMd5Sha1Prf(senderLabel, masterSecret, messages);
             }
-            else if (context.uE()) {
-                byte[] hash = context.q(messages);
+            else if (context.IsTls13()) {
+                byte[] hash = context.HashTranscript(messages);
                 LogHexDump("hash", hash);
-                CipherSuiteNames macSuite = context.p(fromClient);
+                CipherSuiteNames macSuite = context.GetFinishedSuite(fromClient);
                 LogHexDump("cipher hmac base key", macSuite.fC());
                 return macSuite.x(hash);
             }
             else {
-                byte[] digest = context.q(messages);
+                byte[] digest = context.HashTranscript(messages);
                 CipherSuiteNames suite = context.c.J;
                 // If c has no suite yet, the iir suite supplies fk().
                 if (suite == null) suite = context.iir.J;
-                return PreviousContext.S(masterSecret, senderLabel, digest, suite.fk());
+                return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.fk());
             }
         }
 
@@ -477,29 +477,29 @@ namespace CloudStorage {
             LogHexDump("pre-master-secret", preMasterSecret);
             // Both paths request 48 bytes. The key-log line pairs the result with the client
             // random.
-            SecurityContext.iil = SecurityContext.uX() ? ComputeExtendedMasterSecret(preMasterSecret) : this.ComputeMasterSecret(preMasterSecret);
-            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_RANDOM", SecurityContext.C, SecurityContext.iil);
-            LogHexDump("master-secret", SecurityContext.iil);
+            SecurityContext.MasterSecret = SecurityContext.IsTls10To12() ? ComputeExtendedMasterSecret(preMasterSecret) : this.ComputeMasterSecret(preMasterSecret);
+            if (KeyLogFile.Length > 0) AppendToLog("CLIENT_RANDOM", SecurityContext.ClientRandom, SecurityContext.MasterSecret);
+            LogHexDump("master-secret", SecurityContext.MasterSecret);
             this.ReportSslStatus("Master Secret Key generated");
         }
 
         private byte[] ComputeExtendedMasterSecret(byte[] preMasterSecret) {
             byte[] label = HostNameMatcher.MasterSecretLabel;
-            byte[] clientRandom = SecurityContext.C;
+            byte[] clientRandom = SecurityContext.ClientRandom;
             LogHexDump("client-random", clientRandom);
-            byte[] serverRandom = SecurityContext.iim;
+            byte[] serverRandom = SecurityContext.ServerRandom;
             LogHexDump("server-random", serverRandom);
             byte[] seed = HostNameMatcher.Concat(label, clientRandom, serverRandom);
-            return SecurityContext.AA(preMasterSecret, seed, 48);
+            return SecurityContext.ComputePrfFromSeed(preMasterSecret, seed, 48);
         }
 
         private byte[] ComputeMasterSecret(byte[] preMasterSecret) {
-            byte[] clientRandom = SecurityContext.C;
+            byte[] clientRandom = SecurityContext.ClientRandom;
             LogHexDump("client-random", clientRandom);
-            byte[] serverRandom = SecurityContext.iim;
+            byte[] serverRandom = SecurityContext.ServerRandom;
             LogHexDump("server-random", serverRandom);
             byte[] seed = HostNameMatcher.Concat(clientRandom, serverRandom);
-            return SecurityContext.AA(preMasterSecret, seed, 48);
+            return SecurityContext.ComputePrfFromSeed(preMasterSecret, seed, 48);
         }
 
         private byte[] HashWithFinal(System.Security.Cryptography.HashAlgorithm hash, byte[] data, byte[] final) {
@@ -527,18 +527,18 @@ namespace CloudStorage {
             TlsContext context = new TlsContext();
             context.iir.g(EnableRecordProtection);
             context.c.g(EnableRecordProtection);
-            context.M = IsClient;
-            context.iij = 769;
-            context.iip = Certificate;
+            context.IsClient = IsClient;
+            context.Version = 769;
+            context.LocalCertificate = Certificate;
             if (PreviousContext != null) {
-                context.J = PreviousContext.J;
-                context.iin = PreviousContext.iin;
-                context.iil = PreviousContext.iil;
+                context.SessionId = PreviousContext.SessionId;
+                context.PeerCertificate = PreviousContext.PeerCertificate;
+                context.MasterSecret = PreviousContext.MasterSecret;
             }
             if (Session != null && Session.n()) {
                 if (CanResumeSession && Session.q(ServerName)) {
-                    context.J = Session.H();
-                    context.iil = Session.q();
+                    context.SessionId = Session.H();
+                    context.MasterSecret = Session.q();
                     this.ReportSslStatus("Resuming previous SSL session.");
                 }
             }
@@ -546,39 +546,39 @@ namespace CloudStorage {
             random.WriteUInt32(MonotonicClock.NowMilliseconds() / 1000L);
             random.WriteRandom(28);
             if (IsClient) {
-                context.C = random.ToArray();
+                context.ClientRandom = random.ToArray();
             }
             else {
-                context.iim = random.ToArray();
+                context.ServerRandom = random.ToArray();
             }
             return context;
         }
 
         private void DeriveKeyBlock(TlsContext context) {
-            byte[] masterSecret = context.iil;
+            byte[] masterSecret = context.MasterSecret;
             CipherSuiteNames suite = context.iir.J;
             // The key-block seed puts the server random first, the reverse of the master-secret
             // seed.
-            byte[] label = context.uQ() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
-            byte[] seed = HostNameMatcher.Concat(context.iim, context.C);
+            byte[] label = context.IsSsl3() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
+            byte[] seed = HostNameMatcher.Concat(context.ServerRandom, context.ClientRandom);
             if (suite.fE()) {
                 // Two keys plus two 4-byte IVs, so 16-byte keys give a 40-byte block. No MAC keys
                 // are taken, and the IV passed with each key is empty.
-                byte[] keyBlock = context.S(masterSecret, label, seed, 2 * (suite.p() + 4));
+                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 2 * (suite.p() + 4));
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
                 byte[] clientKey = reader.ReadBytes(suite.p());
                 byte[] serverKey = reader.ReadBytes(suite.p());
                 byte[] clientIv = reader.ReadBytes(4);
                 byte[] serverIv = reader.ReadBytes(4);
-                context.U(clientKey, CharsetHolder.awa);
-                context.b(serverKey, CharsetHolder.awa);
-                context.l(clientIv, serverIv);
+                context.SetClientKey(clientKey, CharsetHolder.awa);
+                context.SetServerKey(serverKey, CharsetHolder.awa);
+                context.SetStaticIvs(clientIv, serverIv);
             }
             else {
                 // A fixed 256 bytes, read in order: two MAC keys, two encryption keys, two IVs.
                 // For example, 20+20+16+16+16+16 = 104 bytes are used.
-                byte[] keyBlock = context.S(masterSecret, label, seed, 256);
+                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 256);
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
                 byte[] clientMacKey = reader.ReadBytes(suite.T());
@@ -590,10 +590,10 @@ namespace CloudStorage {
                 // When fx() holds, final keys of length Y() are re-derived with the client random
                 // first. The IVs then come from a separate 2*x() block, not from the key block.
                 if (suite.fx()) {
-                    seed = HostNameMatcher.Concat(context.C, context.iim);
-                    clientKey = context.S(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.Y());
-                    serverKey = context.S(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.Y());
-                    reader = new ByteReader(context.S(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.x()));
+                    seed = HostNameMatcher.Concat(context.ClientRandom, context.ServerRandom);
+                    clientKey = context.ComputePrf(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.Y());
+                    serverKey = context.ComputePrf(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.Y());
+                    reader = new ByteReader(context.ComputePrf(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.x()));
                 }
                 byte[] clientIv = reader.ReadBytes(suite.x());
                 byte[] serverIv = reader.ReadBytes(suite.x());
@@ -601,9 +601,9 @@ namespace CloudStorage {
                 LogHexDump("Server Encryption Key", serverKey);
                 LogHexDump("Client IV", clientIv);
                 LogHexDump("server IV", serverIv);
-                context.T(clientMacKey, serverMacKey);
-                context.U(clientKey, clientIv);
-                context.b(serverKey, serverIv);
+                context.SetMacKeys(clientMacKey, serverMacKey);
+                context.SetClientKey(clientKey, clientIv);
+                context.SetServerKey(serverKey, serverIv);
             }
         }
 
@@ -617,7 +617,7 @@ namespace CloudStorage {
             if (version == 770 && this.IsHashFlagSet()) return true;
             if (version == 771 && this.IsSignatureFlagSet()) return true;
             if (IsVersionFlagSet()) {
-                return TlsContext.a(version) || version == 771;
+                return TlsContext.IsTls13Version(version) || version == 771;
             }
             return false;
         }

@@ -117,7 +117,7 @@ namespace CloudStorage
       if (!groupFound)
         await c(50, "Cannot find a matching group id in HELLO_RETRY_REQUEST, the selected groupid is: " + groupId.ToString());
       // The selected group is stored before the new hello is sent, so that hello uses it.
-      bun.iix = groupId;
+      bun.RetryGroup = groupId;
       await pI();
     }
 
@@ -210,7 +210,7 @@ namespace CloudStorage
           j(messageType, buffer, startPosition, bodyEnd);
           if (bvp)
           {
-            if (bun.M)
+            if (bun.IsClient)
             {
               Ix(false);
               if (bun.x)

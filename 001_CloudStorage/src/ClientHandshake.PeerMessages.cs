@@ -69,11 +69,11 @@ namespace CloudStorage
             // Only the first entry, the end-entity certificate, becomes iin; the full list still
             // goes to cP for chain processing.
             if (certificateList.Count > 0)
-                bun.iin = new CertificateHandle((byte[])certificateList[0]);
+                bun.PeerCertificate = new CertificateHandle((byte[])certificateList[0]);
             // In server mode with client authentication required, an empty list is a hard failure.
-            if (bun.iin == null && !buk && buq)
+            if (bun.PeerCertificate == null && !buk && buq)
                 throw new ApiException(276, "Client did not send any certificates and SSLAuthenticateClients is true");
-            await cP(bun.iin, certificateList);
+            await cP(bun.PeerCertificate, certificateList);
             // Key exchange types 13 and 14 take the static ECDH key from the certificate itself,
             // so no ServerKeyExchange follows; see OnServerKeyExchange, which rejects it for these
             // types.
@@ -81,7 +81,7 @@ namespace CloudStorage
             {
                 HandshakeHashContext keyHolder = HandshakeHashContext.W();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
-                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.iin);
+                CertificateWrapper certWrapper = (CertificateWrapper)ChainValidator.EcKeyOf(bun.PeerCertificate);
                 keyParams.D(certWrapper);
                 bun.j = keyHolder;
                 keyHolder = null;
@@ -100,11 +100,11 @@ namespace CloudStorage
             if (buo != 4)
                 await IV("CertificateVerify");
             string sigAlgName = "";
-            if (bun.ut() || bun.uE())
+            if (bun.IsTls12() || bun.IsTls13())
             {
                 int sigScheme = reader.ReadInt16();
-                if (bun.uE())
-                    bun.iiu = sigScheme;
+                if (bun.IsTls13())
+                    bun.PeerSignatureScheme = sigScheme;
                 else
                     sigAlgName = IT(sigScheme);
                 if (bvj)
@@ -114,7 +114,7 @@ namespace CloudStorage
             cQ("signature", signature);
             byte[] handshakeData = pt();
             cQ("data for h2 : hsMessages", handshakeData);
-            bool isRsa = bun.iin.KeyType() == 1;
+            bool isRsa = bun.PeerCertificate.KeyType() == 1;
             // Fallback when no scheme was sent: RSA uses MD5SHA1 and others SHA1, unless iio
             // selects SHA256 (1) or SHA384 (2) for RSA.
             if (sigAlgName.Length == 0)
@@ -128,18 +128,18 @@ namespace CloudStorage
             byte[] toVerify = null;
             // Here R builds the input from iil and the transcript. It is not logged, unlike the
             // hashed forms.
-            if (bun.uQ())
+            if (bun.IsSsl3())
             {
-                toVerify = R(null, bun.iil, handshakeData);
+                toVerify = R(null, bun.MasterSecret, handshakeData);
             }
             else
             {
-                if (bun.uE())
+                if (bun.IsTls13())
                 {
                     // With uE the scheme stored above names the algorithm and replaces any
                     // sigAlgName chosen from the fallback.
-                    sigAlgName = HostNameMatcher.SchemeHash(bun.iiu);
-                    toVerify = bun.r(handshakeData, false);
+                    sigAlgName = HostNameMatcher.SchemeHash(bun.PeerSignatureScheme);
+                    toVerify = bun.BuildCertificateVerifyContent(handshakeData, false);
                 }
                 else
                 {
@@ -148,7 +148,7 @@ namespace CloudStorage
                 }
                 cQ("toVerify", toVerify);
             }
-            if (!bun.Ay(toVerify, signature, sigAlgName))
+            if (!bun.VerifyCertificateVerify(toVerify, signature, sigAlgName))
             {
                 ReportSslStatus("Could not validate client certificate verify message");
                 throw new ApiException(276, "Could not verify certificate verify signature");
@@ -198,7 +198,7 @@ namespace CloudStorage
             // that length.
             byte extensionsLength = reader.ReadUInt8();
             remainingLength--;
-            bun.iiv = reader.ReadBytes(extensionsLength);
+            bun.CertificateRequestContext = reader.ReadBytes(extensionsLength);
             remainingLength -= extensionsLength;
             ByteReader extensionReader = new ByteReader();
             while (remainingLength > 0)
@@ -259,7 +259,7 @@ namespace CloudStorage
                     }
                     if (bvj)
                         LogMessage("Selected Tls13_OurSignatureScheme:" + HostNameMatcher.SchemeName(selectedScheme));
-                    bun.Q = selectedScheme;
+                    bun.LocalSignatureScheme = selectedScheme;
                 }
                 else
                 {
@@ -320,7 +320,7 @@ namespace CloudStorage
             {
                 bool useSha2 = false;
                 string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-                if (bun.ut())
+                if (bun.IsTls12())
                 {
                     int hashValue = reader.ReadUInt8();
                     // Packs the hash byte (high) and signature byte (low) into one code; e.g. 0x08
@@ -390,7 +390,7 @@ namespace CloudStorage
             if (!bun.iir.J.fp())
             {
                 string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-                if (bun.ut())
+                if (bun.IsTls12())
                 {
                     int hashCode = reader.ReadInt16();
                     // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio

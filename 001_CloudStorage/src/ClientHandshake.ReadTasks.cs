@@ -21,7 +21,7 @@ namespace CloudStorage {
 			}
 			// Defaults that apply only on the path through line 26. On the other path both values
 			// are overwritten from the header.
-			int limit = this.bum != null ? this.bum.iij : (this.bun != null ? this.bun.iij : this.CO());
+			int limit = this.bum != null ? this.bum.Version : (this.bun != null ? this.bun.Version : this.CO());
 			int index = 0;
 			if (this.bvb != null) {
 				byte[] bytes = HostNameMatcher.Concat(this.bvb, fragment.CopyFrom(5));
@@ -46,7 +46,7 @@ namespace CloudStorage {
 				await this.jn(fragment);
 				break;
 			case 20:
-				if (!this.buk && this.bun.iil == null) {
+				if (!this.buk && this.bun.MasterSecret == null) {
 					await this.IV("ChangeCipherSpec");
 				}
 				this.pe();
@@ -182,7 +182,7 @@ namespace CloudStorage {
 				int macLength = this.bum.iir.J.T();
 				bool paddingValid = true;
 				if (!this.bum.iir.J.ff()) {
-					if (this.bum.uc()) {
+					if (this.bum.HasExplicitIv()) {
 						start += this.bum.iir.J.x();
 					}
 					// Needs at least the explicit IV, the MAC and the padding-length byte.
@@ -209,7 +209,7 @@ namespace CloudStorage {
 				long sequence = this.bum.iir.S();
 				byte[] mac = this.Q(this.bum.iir, decrypted, start, dataEnd - start, sequence, contentType);
 				int difference = 0;
-				if (!this.bum.iir.J.ff() && this.bum.uX()) {
+				if (!this.bum.iir.J.ff() && this.bum.IsTls10To12()) {
 					for (int i = 1; i <= 255 && i < total; i++) {
 						// The shift yields -1 (all bits set) while i <= paddingLength and 0 beyond
 						// it. With paddingLength 3, i = 1..3 gives -1 and i = 4 gives 0. Every

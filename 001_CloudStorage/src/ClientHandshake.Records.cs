@@ -7,7 +7,7 @@ namespace CloudStorage {
 
 		private byte[] ProtectRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
 			// Which builder runs depends on PreviousContext, not on the context that is passed in.
-			if (PreviousContext.uX()) {
+			if (PreviousContext.IsTls10To12()) {
 				return (BuildAeadRecord(context, data, offset, length, sequence, contentType));
 			} else {
 				return (BuildMacRecord(context, data, offset, length, sequence, contentType));
@@ -19,7 +19,7 @@ namespace CloudStorage {
 			ByteReader record = new ByteReader(13 + length);
 			record.WriteUInt64(sequence);
 			record.WriteByte((byte)(contentType));
-			record.WriteInt16(PreviousContext.iij);
+			record.WriteInt16(PreviousContext.Version);
 			record.WriteUInt16(length);
 			record.Write(data, offset, length);
 			return (context.J.x(record.ToArray()));
@@ -51,9 +51,9 @@ namespace CloudStorage {
 		}
 
 		private byte[] ComputeVerifyData(byte[] handshakeHash, string hashName) {
-			byte[] result = HostNameMatcher.Concat(SecurityContext.C, SecurityContext.iim, handshakeHash);
+			byte[] result = HostNameMatcher.Concat(SecurityContext.ClientRandom, SecurityContext.ServerRandom, handshakeHash);
 			result = CreateHashAlgorithm(hashName).ComputeHash(result);
-			return (SecurityContext.o(result));
+			return (SecurityContext.Sign(result));
 		}
 
 		private byte[] GenerateRandomBytes() {
@@ -246,7 +246,7 @@ namespace CloudStorage {
 				default: {
 					// Masks to the low 16 bits before the TLS1.3 check, so 0x10304 is tested as
 					// 0x0304.
-					if (TlsContext.a((short)((version)&(65535)))) {
+					if (TlsContext.IsTls13Version((short)((version)&(65535)))) {
 						text.Append("TLS1.3");
 					} else {
 						text.Append(("Unknown (" + (version.ToString()) + ")"));

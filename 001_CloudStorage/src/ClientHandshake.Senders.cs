@@ -29,7 +29,7 @@ namespace CloudStorage {
 						// The record version comes from the pending context when one exists, and
 						// otherwise from the active one. An alert can therefore go out before any
 						// pending context has been set up.
-						RecordVersion = Owner.bun != null ? Owner.bun.iij : Owner.bum.iij;
+						RecordVersion = Owner.bun != null ? Owner.bun.Version : Owner.bum.Version;
 						// Content type 21 is the TLS alert record type. The alert is written as a
 						// raw record, not wrapped as a handshake message.
 						awaiter = Owner.x((byte)21, RecordVersion, Message).GetAwaiter();
@@ -165,9 +165,9 @@ namespace CloudStorage {
 						Message = this.Owner.ja(13);
 						// A null context is written as length 0 with no bytes. It is never written
 						// as a missing field.
-						this.SigAlgsLength = this.Owner.bun.iiv != null ? this.Owner.bun.iiv.Length : 0;
+						this.SigAlgsLength = this.Owner.bun.CertificateRequestContext != null ? this.Owner.bun.CertificateRequestContext.Length : 0;
 						Message.WriteUInt8(this.SigAlgsLength);
-						if (this.SigAlgsLength > 0) Message.Write(this.Owner.bun.iiv);
+						if (this.SigAlgsLength > 0) Message.Write(this.Owner.bun.CertificateRequestContext);
 						ListMessage = new ByteReader();
 						// 13 is the extension type. The two lengths that follow differ by the
 						// two-byte inner length field. With 3 names, for example, the outer length
@@ -268,7 +268,7 @@ namespace CloudStorage {
 							// When ut holds, a signature-algorithm identifier goes before the
 							// signature. sha256 or sha384 replaces sha1 only for RSA-signed
 							// suites, where iio is 1 or 2. DSA suites always use sha1.
-							if (Owner.bun.ut()) {
+							if (Owner.bun.IsTls12()) {
 								SigHashName = "sha1";
 								if (UseMd5Sha1 && Owner.bun.iio == 1) {
 									SigHashName = "sha256";
@@ -358,12 +358,12 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						RsaParams = CryptoUtils.Vu();
+						RsaParams = CryptoUtils.CreateExportRsaKey();
 						Modulus = CryptoUtils.F(RsaParams.Modulus);
 						Exponent = CryptoUtils.F(RsaParams.Exponent);
 						// Hands the generated key to the pending state before anything is sent, so
 						// the matching private key is available to decrypt the reply.
-						Owner.bun.v(RsaParams);
+						Owner.bun.SetTemporaryRsaKey(RsaParams);
 						ParamsMessage = new ByteReader(Modulus.Length + Exponent.Length + 4);
 						ParamsMessage.WriteUInt16(Modulus.Length);
 						ParamsMessage.Write(Modulus);
@@ -374,7 +374,7 @@ namespace CloudStorage {
 						Message.Write(ParamsBytes);
 						UseMd5Sha1 = Owner.bun.iir.J.fO();
 						HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
-						if (Owner.bun.ut()) {
+						if (Owner.bun.IsTls12()) {
 							SigHashName = "sha1";
 							if (UseMd5Sha1 && Owner.bun.iio == 1) {
 								SigHashName = "sha256";
@@ -447,7 +447,7 @@ namespace CloudStorage {
 						Message.WriteUInt8(2);
 						Message.WriteUInt8(1);
 						Message.WriteUInt8(2);
-						if (Owner.bun.ut()) {
+						if (Owner.bun.IsTls12()) {
 							Bytes = ClientHandshake.IO("sha256-rsa,sha1-dsa");
 							Message.WriteUInt16(Bytes.Length);
 							Message.Write(Bytes);
@@ -531,7 +531,7 @@ namespace CloudStorage {
 					if (state != 0) {
 						Message = new ByteReader();
 						Message.WriteUInt8(1);
-						awaiter = this.Owner.x((byte)20, this.Owner.bun.iij, this.Message).GetAwaiter();
+						awaiter = this.Owner.x((byte)20, this.Owner.bun.Version, this.Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
 							Awaiter = awaiter;
@@ -548,10 +548,10 @@ namespace CloudStorage {
 					// When buk holds, the new write cipher is kept in bus and seeded with bux.
 					// Otherwise it is installed through IB.
 					if (Owner.buk) {
-						Owner.bus = Owner.bun.VG();
+						Owner.bus = Owner.bun.ToSession();
 						Owner.bus.H(Owner.bux);
 					} else {
-						Owner.IB(Owner.bun.VG());
+						Owner.IB(Owner.bun.ToSession());
 					}
 					// The pending state becomes the active one unless buk holds and an active
 					// state already exists. In either case, the active state takes over the
@@ -594,13 +594,13 @@ namespace CloudStorage {
 						PreMasterSecret = HashFactory.mm(48);
 						// The first two bytes carry the offered version, high byte first. For
 						// example, 0x0303 gives 03 03.
-						PreMasterSecret[0] = (byte)(Owner.bun.iik >> 8);
-						PreMasterSecret[1] = (byte)(Owner.bun.iik & 0xFF);
+						PreMasterSecret[0] = (byte)(Owner.bun.OfferedVersion >> 8);
+						PreMasterSecret[1] = (byte)(Owner.bun.OfferedVersion & 0xFF);
 						// The secret is given to Iy before encryption and to Ia only after the
 						// send has completed. Keep this order.
 						Owner.Iy(PreMasterSecret);
 						Message = Owner.ja(16);
-						Owner.bun.v(PreMasterSecret, Message);
+						Owner.bun.WriteEncryptedPreMaster(PreMasterSecret, Message);
 						awaiter = Owner.jQ(Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
@@ -711,7 +711,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
-						VerifyData = HashSource.l(true);
+						VerifyData = HashSource.GetFinishedLabel(true);
 						Message = Owner.ja(20);
 						Owner.bvz = Owner.f(HashSource, VerifyData, true);
 						Message.Write(Owner.bvz);
@@ -770,15 +770,15 @@ namespace CloudStorage {
 						// When bvp holds, a one-byte-length context comes first, and each
 						// certificate is followed by a two-byte zero.
 						if (Owner.bvp) {
-							Message.WriteUInt8(Owner.bun.iiv == null ? 0 : Owner.bun.iiv.Length);
-							if (Owner.bun.iiv != null) {
-								Message.Write(Owner.bun.iiv);
+							Message.WriteUInt8(Owner.bun.CertificateRequestContext == null ? 0 : Owner.bun.CertificateRequestContext.Length);
+							if (Owner.bun.CertificateRequestContext != null) {
+								Message.Write(Owner.bun.CertificateRequestContext);
 							}
 						}
 
 						if (Owner.bur == null) {
 							Message.WriteUInt24(0);
-							if (Owner.bun.M && Owner.bun.x) {
+							if (Owner.bun.IsClient && Owner.bun.x) {
 								Owner.ReportSslStatus("Client certificate is not specified.");
 							}
 						} else {
@@ -895,7 +895,7 @@ namespace CloudStorage {
 						// unless ut holds.
 						if (!Owner.bun.iir.J.fp()) {
 							HashName = "MD5SHA1";
-							if (Owner.bun.ut()) {
+							if (Owner.bun.IsTls12()) {
 								// Hash codes are 4 for sha256, 5 for sha384 and 2 for sha1.
 								if (Owner.bun.iio == 1) {
 									HashAlg = 4;

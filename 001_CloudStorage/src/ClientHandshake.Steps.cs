@@ -17,7 +17,7 @@ namespace CloudStorage
             // between the two positions taken before and after the key fields.
             byte[] exponentBytes = input.CopyRange(modulusLength, exponentLength - modulusLength);
             string hashAlgorithm = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
-            if (bun.ut())
+            if (bun.IsTls12())
             {
                 int hashCode = input.ReadInt16();
                 if (bun.iir.J.fO())
@@ -60,7 +60,7 @@ namespace CloudStorage
             }
             await S(exponentBytes, input, hashAlgorithm, false);
             // The parameters are stored only after S has finished with the signed bytes.
-            bun.v(rsaParams);
+            bun.SetTemporaryRsaKey(rsaParams);
         }
 
         private async Task ServerHelloDoneProcessor(int sequence)
@@ -104,7 +104,7 @@ namespace CloudStorage
             }
             byte[] theirVerify = input.ReadBytes(verifyLength);
             cQ("theirVerify", theirVerify);
-            byte[] label = bum.l(false);
+            byte[] label = bum.GetFinishedLabel(false);
             cQ("label", label);
             byte[] ourVerify = f(bum, label, false);
             cQ("ourVerify", ourVerify);
@@ -147,7 +147,7 @@ namespace CloudStorage
             string summary = "Negotiated SSL parameters:";
             summary += " Protocol: ";
             string protocolName = "";
-            short protocolVersion = bum.iij;
+            short protocolVersion = bum.Version;
             switch (protocolVersion)
             {
                 case 768:
@@ -189,18 +189,18 @@ namespace CloudStorage
             {
                 keyExchangeName = cipher.n();
             }
-            summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.VA().ToString();
+            summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.GetKeyExchangeBits().ToString();
             if (bvp)
             {
-                summary = summary + " Local Signature scheme: " + (bum.Q == 0 ? "None" : HostNameMatcher.SchemeName(bum.Q));
-                summary = summary + " Remote Signature scheme: " + (bum.iiu == 0 ? "None" : HostNameMatcher.SchemeName(bum.iiu));
+                summary = summary + " Local Signature scheme: " + (bum.LocalSignatureScheme == 0 ? "None" : HostNameMatcher.SchemeName(bum.LocalSignatureScheme));
+                summary = summary + " Remote Signature scheme: " + (bum.PeerSignatureScheme == 0 ? "None" : HostNameMatcher.SchemeName(bum.PeerSignatureScheme));
             }
             CollectionUtil.Store(bvy, "SSLNegotiatedVersion", protocolName);
             CollectionUtil.Store(bvy, "SSLNegotiatedCipher", cipher.v());
             CollectionUtil.Store(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
             CollectionUtil.Store(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
             CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
-            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchangeSize", bum.VA().ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchangeSize", bum.GetKeyExchangeBits().ToString());
             ReportSslStatus(summary);
             // State 10 means the handshake is finished. The transcript buffer is released because
             // it is no longer needed.
@@ -239,11 +239,11 @@ namespace CloudStorage
             ByteReader writer = new ByteReader();
             writer.WriteUInt16(0);
             writer.WriteByte((byte)1);
-            bun.iik = CO();
-            writer.WriteInt16(bun.iik);
+            bun.OfferedVersion = CO();
+            writer.WriteInt16(bun.OfferedVersion);
             ReportSslStatus(Cf());
-            int[] cipherSuites = CipherSuiteNames.C(buz, bun.iik, bvg, buw, CharsetHolder.awi);
-            byte[] random = bun.J;
+            int[] cipherSuites = CipherSuiteNames.C(buz, bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
+            byte[] random = bun.SessionId;
             if (random == null)
             {
                 random = CharsetHolder.awa;
@@ -263,9 +263,9 @@ namespace CloudStorage
             // the hello always carries 16 zero bytes.
             for (int index2 = 0; index2 < 16; index2++)
             {
-                bun.C[index2] = 0;
+                bun.ClientRandom[index2] = 0;
             }
-            writer.Write(bun.C, 16, 16);
+            writer.Write(bun.ClientRandom, 16, 16);
             // The length written into the header leaves out the two header bytes themselves.
             int recordLength = writer.GetLength() - 2;
             // SSL 2 two-byte record header: the high bit set marks a header with no padding, and
@@ -291,15 +291,15 @@ namespace CloudStorage
                 bup = new ByteReader();
                 bun = Cd();
             }
-            bun.iik = CO();
+            bun.OfferedVersion = CO();
             // Outside TLS 1.3, the version offered is also taken as the negotiated version until
             // the server replies.
             if (!bvp && !bun.iiw)
             {
-                bun.iij = bun.iik;
+                bun.Version = bun.OfferedVersion;
             }
             // Under TLS 1.3, the suite list is built for 772 whatever version is offered.
-            N = CipherSuiteNames.C(buz, U() ? 772 : bun.iik, bvg, buw, CharsetHolder.awi);
+            N = CipherSuiteNames.C(buz, U() ? 772 : bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
             ReportSslStatus(Cf());
             ReportSslStatus(In(N));
             ByteReader writer = ph();
@@ -313,7 +313,7 @@ namespace CloudStorage
 
         private async Task ServerHelloSender(CryptoUtils parameters)
         {
-            bool isTls13 = CryptoUtils.a(parameters.iij);
+            bool isTls13 = CryptoUtils.IsTls13Version(parameters.Version);
             ByteReader writer = ja(2);
             if (isTls13)
             {
@@ -323,11 +323,11 @@ namespace CloudStorage
             }
             else
             {
-                writer.WriteInt16(parameters.iij);
+                writer.WriteInt16(parameters.Version);
             }
-            writer.Write(parameters.iim);
-            writer.WriteUInt8(parameters.J.Length);
-            writer.Write(parameters.J);
+            writer.Write(parameters.ServerRandom);
+            writer.WriteUInt8(parameters.SessionId.Length);
+            writer.Write(parameters.SessionId);
             int cipherCode = parameters.iir.J.fW();
             writer.WriteUInt16(cipherCode);
             ByteReader extensions = new ByteReader();
@@ -346,7 +346,7 @@ namespace CloudStorage
                 // The same buffer is reused for the supported_versions body once the key_share
                 // body has been copied out.
                 keyShareWriter.ResetBuffer();
-                keyShareWriter.WriteInt16(parameters.iij);
+                keyShareWriter.WriteInt16(parameters.Version);
                 extensions.WriteUInt16(43);
                 extensions.WriteUInt16(keyShareWriter.GetLength());
                 extensions.Write(keyShareWriter.ToArray());

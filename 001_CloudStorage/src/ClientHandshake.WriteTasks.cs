@@ -174,7 +174,7 @@ namespace CloudStorage
               }
               // Every fragment is sent with record type 23 regardless of ContentType; ContentType
               // only controls what is passed to bwb afterwards.
-              awaiter = this.Owner.J((byte) 23, this.Owner.bum.iij, this.Data, this.Offset, this.ChunkSize).GetAwaiter();
+              awaiter = this.Owner.J((byte) 23, this.Owner.bum.Version, this.Data, this.Offset, this.ChunkSize).GetAwaiter();
               if (!awaiter.IsCompleted)
               {
                 this.State = num = 1;
@@ -407,7 +407,7 @@ namespace CloudStorage
             // and sent under record type 22 with bun's version.
             this.Owner.jd(this.FinishedRecord);
             this.Owner.bup.Write(this.FinishedRecord.GetArray());
-            awaiter = this.Owner.x((byte) 22, this.Owner.bun.iij, this.FinishedRecord).GetAwaiter();
+            awaiter = this.Owner.x((byte) 22, this.Owner.bun.Version, this.FinishedRecord).GetAwaiter();
             if (!awaiter.IsCompleted)
             {
               this.State = num = 0;
@@ -627,7 +627,7 @@ namespace CloudStorage
               // For a non-stream cipher when the session flag uc() is set, a random block of
               // BlockSize bytes is written ahead of the payload; it must come before the payload
               // so it is encrypted as the first block.
-              if (!this.Owner.bum.c.J.ff() && this.Owner.bum.uc())
+              if (!this.Owner.bum.c.J.ff() && this.Owner.bum.HasExplicitIv())
               {
                 this.Padding = HashFactory.mm(this.BlockSize);
                 this.PlaintextBuffer.Write(this.Padding);

@@ -372,9 +372,9 @@ namespace CloudStorage
 		{
 			// PreviousContext is checked first and SecurityContext only as a fallback. Either one
 			// meeting the condition selects HashFactory.I.
-			bool useManagedHashFirst = (PreviousContext != null && PreviousContext.uX() && !PreviousContext.uQ() && !PreviousContext.ut());
+			bool useManagedHashFirst = (PreviousContext != null && PreviousContext.IsTls10To12() && !PreviousContext.IsSsl3() && !PreviousContext.IsTls12());
 			if (!useManagedHashFirst)
-				useManagedHashFirst = (SecurityContext != null && SecurityContext.uX() && !SecurityContext.uQ() && !SecurityContext.ut());
+				useManagedHashFirst = (SecurityContext != null && SecurityContext.IsTls10To12() && !SecurityContext.IsSsl3() && !SecurityContext.IsTls12());
 			
 			if (useManagedHashFirst) {
 				return HashFactory.I(algorithmName);
@@ -717,7 +717,7 @@ namespace CloudStorage
 			PreviousContext.iir = SecurityContext.iir;
 			PreviousContext.iir.v();
 			ReportSslStatus("ChangeCipherSpec message received. Switching read context");
-			PreviousContext.D(SecurityContext);
+			PreviousContext.CopyFrom(SecurityContext);
 			PreviousContext.Vy();
 		}
 		
@@ -727,37 +727,37 @@ namespace CloudStorage
 		{
 			byte[] handshakeBytes = GetHandshakeBytes();
 			LogHexDump("data for h4, hsMessages", handshakeBytes);
-			byte[] h4 = PreviousContext.q(handshakeBytes);
+			byte[] h4 = PreviousContext.HashTranscript(handshakeBytes);
 			LogHexDump("h4", h4);
-			CipherSuiteNames hi = PreviousContext.p(useExplicitHash);
+			CipherSuiteNames hi = PreviousContext.GetFinishedSuite(useExplicitHash);
 			
 			// The three secrets must be derived before the keys and IVs below, because those are
 			// expanded from clientTrafficSecret and serverTrafficSecret. Key lengths come from
 			// hi.p() and IV lengths from hi.x().
-			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
+			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			// Secrets go to the key log only when a log path has been set; an empty path turns
 			// logging off.
 			if (KeyLogFile.Length > 0)
-				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.C, clientTrafficSecret);
+				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, clientTrafficSecret);
 			LogHexDump("context.Tls13_ClientTrafficSecret", clientTrafficSecret);
 			
-			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
+			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
-				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.C, serverTrafficSecret);
+				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, serverTrafficSecret);
 			LogHexDump("context.Tls13_ServerTrafficSecret", serverTrafficSecret);
 			
-			PreviousContext.iis = CipherSuiteNames.e(hi.fj(), PreviousContext.iil, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ExporterSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
-				AppendToLog("EXPORTER_SECRET", PreviousContext.C, PreviousContext.iis);
-			LogHexDump("context.Tls13_ExportSecret", PreviousContext.iis);
-			PreviousContext.O = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
-			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.O);
-			PreviousContext.iit = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
-			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.iit);
-			PreviousContext.f = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
-			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.f);
-			PreviousContext.W = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
-			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.W);
+				AppendToLog("EXPORTER_SECRET", PreviousContext.ClientRandom, PreviousContext.ExporterSecret);
+			LogHexDump("context.Tls13_ExportSecret", PreviousContext.ExporterSecret);
+			PreviousContext.ClientTrafficKey = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.ClientTrafficKey);
+			PreviousContext.ClientTrafficIv = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.ClientTrafficIv);
+			PreviousContext.ServerTrafficKey = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.ServerTrafficKey);
+			PreviousContext.ServerTrafficIv = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.ServerTrafficIv);
 		}
 		
 		private static ObjectList2 FilterSignatureSchemes(CertificateHandle certificate, string schemes)

@@ -105,27 +105,27 @@ namespace CloudStorage {
               // The hash that gets signed depends on the mode: R over the handshake messages when
               // uQ() holds, r when uE() holds, and otherwise q when vm() is 1 or SHA-1 when it is
               // not.
-              if(Owner.bun.uQ()) {
-                ToVerify=Owner.R((byte[])null,Owner.bun.iil,HandshakeMessages);
+              if(Owner.bun.IsSsl3()) {
+                ToVerify=Owner.R((byte[])null,Owner.bun.MasterSecret,HandshakeMessages);
               }else {
-                if(Owner.bun.uE()) {
-                  ToVerify=Owner.bun.r(HandshakeMessages,true);
-                }else {ToVerify=Owner.bun.iip.KeyType()==1?Owner.bun.q(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
+                if(Owner.bun.IsTls13()) {
+                  ToVerify=Owner.bun.BuildCertificateVerifyContent(HandshakeMessages,true);
+                }else {ToVerify=Owner.bun.LocalCertificate.KeyType()==1?Owner.bun.HashTranscript(HandshakeMessages):HashFactory.I("SHA1").ComputeHash(HandshakeMessages);}
               }
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
-              this.Signature=Owner.bun.o(ToVerify);
+              this.Signature=Owner.bun.Sign(ToVerify);
               Owner.cQ("Calc certificate verify, signature:",this.Signature);
               // When ut() holds, the signature is preceded by an algorithm identifier. SHA-1 is
               // the default; sha256 and sha384 are chosen by iio values 1 and 2, but only with
               // RSA. DSA always uses sha1.
-              if(Owner.bun.ut()) {
-                UseRsa=Owner.bun.iip.KeyType()==1;
+              if(Owner.bun.IsTls12()) {
+                UseRsa=Owner.bun.LocalCertificate.KeyType()==1;
                 HashName="sha1";
                 if(UseRsa&&Owner.bun.iio==1)HashName="sha256";
                 if(UseRsa&&Owner.bun.iio==2)HashName="sha384";
                 SignatureWriter.Write(ClientHandshake.IO(string.Concat(HashName,UseRsa?"-rsa":"-dsa")));
                 HashName=null;
-              }else if(Owner.bun.uE()) {SignatureWriter.WriteUInt16(Owner.bun.Q);}
+              }else if(Owner.bun.IsTls13()) {SignatureWriter.WriteUInt16(Owner.bun.LocalSignatureScheme);}
               SignatureWriter.WriteUInt16(this.Signature.Length);
               SignatureWriter.Write(this.Signature);
               awaiter=Owner.jQ(SignatureWriter).GetAwaiter();
@@ -186,7 +186,7 @@ namespace CloudStorage {
               // The host name is passed only on the server side and only while bit 31 of bvc is
               // clear; bvd is passed only on the server side when ut() holds. Otherwise empty
               // strings are passed.
-              resultAwaiter=ChainValidator.VerifyChainAsync(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.ut())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
+              resultAwaiter=ChainValidator.VerifyChainAsync(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.IsTls12())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
               if(!resultAwaiter.IsCompleted) {
                 State=i=0;
                 ResultAwaiter=resultAwaiter;machine=this;
@@ -270,11 +270,11 @@ namespace CloudStorage {
           if(i!=0) {
             // The input is combined with the C and iim values before hashing. The signature is
             // then read as a length-prefixed block from Source.
-            this.Digest=HostNameMatcher.Concat(this.Owner.bun.C,this.Owner.bun.iim,Input);
+            this.Digest=HostNameMatcher.Concat(this.Owner.bun.ClientRandom,this.Owner.bun.ServerRandom,Input);
             Hasher=this.Owner.jG(HashName);
             this.Digest=Hasher.ComputeHash(this.Digest);
             this.Signature=Source.ReadBytes(Source.ReadInt16());
-            verified=this.Owner.bun.o(this.Digest,this.Signature,HashName,IsAlternateMode);
+            verified=this.Owner.bun.VerifyKeyExchangeSignature(this.Digest,this.Signature,HashName,IsAlternateMode);
             // A failed signature check sends alert (1,40) and then throws 276. The exception is
             // thrown only after the alert send completes.
             if(!verified) {

@@ -50,11 +50,11 @@ namespace CloudStorage {
 	/// directions' cipher states, the key exchange and the finished labels.</summary>
 	internal class CryptoUtils {
 		/// <summary>The negotiated version.</summary>
-		public short iij;
+		public short Version;
 		/// <summary>The server random.</summary>
-		public byte[] iim;
+		public byte[] ServerRandom;
 		/// <summary>The session id.</summary>
-		public byte[] J;
+		public byte[] SessionId;
 		/// <summary>The read (iir) and write (c) cipher states.</summary>
 		public ConnectionContext2 iir = new ConnectionContext2(false), c = new ConnectionContext2(true);
 		/// <summary>True once a HelloRetryRequest was sent or received.</summary>
@@ -62,10 +62,10 @@ namespace CloudStorage {
 		/// <summary>The key exchange.</summary>
 		public HandshakeHashContext j;
 		/// <summary>True on the client side.</summary>
-		public bool M;
+		public bool IsClient;
 
 		/// <summary>True for a TLS 1.3 version number (0x0304 or a draft 0x7Fxx).</summary>
-		public static bool a(short version) { return version == 772 || (version & 0xFF00) == 0x7F00; }
+		public static bool IsTls13Version(short version) { return version == 772 || (version & 0xFF00) == 0x7F00; }
 		/// <summary>A number's bytes without leading zeros.</summary>
 		public static byte[] F(byte[] value) {
 			if (value == null) return Constants.NoBytes;
@@ -76,12 +76,12 @@ namespace CloudStorage {
 			return r;
 		}
 		/// <summary>A temporary 512-bit RSA key (RSA export key exchange).</summary>
-		public static RSAParameters Vu() { using (var rsa = new RSACryptoServiceProvider(512)) return rsa.ExportParameters(true); }
+		public static RSAParameters CreateExportRsaKey() { using (var rsa = new RSACryptoServiceProvider(512)) return rsa.ExportParameters(true); }
 
 		/// <summary>The Finished label of our side (ours) or of the peer.</summary>
-		public byte[] l(bool ours) {
-			bool client = ours == M;
-			if (iij == 768) return client ? new byte[] { 0x43, 0x4C, 0x4E, 0x54 } : new byte[] { 0x53, 0x52, 0x56, 0x52 };
+		public byte[] GetFinishedLabel(bool ours) {
+			bool client = ours == IsClient;
+			if (Version == 768) return client ? new byte[] { 0x43, 0x4C, 0x4E, 0x54 } : new byte[] { 0x53, 0x52, 0x56, 0x52 };
 			return Encoding.ASCII.GetBytes(client ? "client finished" : "server finished");
 		}
 	}
@@ -90,19 +90,19 @@ namespace CloudStorage {
 	/// transport operations, the PRF and the transcript hash.</summary>
 	internal sealed class TlsContext : CryptoUtils {
 		/// <summary>The client random, the offered version, the master secret, the PSK and the exporter secret.</summary>
-		public byte[] C;
-		public short iik;
-		public byte[] iil, d, iis;
+		public byte[] ClientRandom;
+		public short OfferedVersion;
+		public byte[] MasterSecret, Psk, ExporterSecret;
 		/// <summary>The peer's and our certificate.</summary>
-		public CertificateHandle iin, iip;
+		public CertificateHandle PeerCertificate, LocalCertificate;
 		/// <summary>TLS 1.3 client (O, iit) and server (f, W) application traffic keys and IVs.</summary>
-		public byte[] O, iit, f, W;
+		public byte[] ClientTrafficKey, ClientTrafficIv, ServerTrafficKey, ServerTrafficIv;
 		/// <summary>The HelloRetryRequest cookie and the group it asked for.</summary>
-		public byte[] A;
-		public int iix;
+		public byte[] RetryCookie;
+		public int RetryGroup;
 		/// <summary>The PRF hash selector (1 SHA-256, 2 SHA-384), the peer's and our signature scheme, the certificate request context.</summary>
-		public int iio, iiu, Q;
-		public byte[] iiv;
+		public int iio, PeerSignatureScheme, LocalSignatureScheme;
+		public byte[] CertificateRequestContext;
 		/// <summary>True when the peer asked for our certificate.</summary>
 		public bool x;
 		private RSAParameters? tempRsa;
@@ -111,11 +111,11 @@ namespace CloudStorage {
 
 		// ---- version tests ----
 		/// <summary>SSL 3.0; TLS (1.0 and later, not 1.3); TLS 1.1+ (explicit IVs); TLS 1.2; TLS 1.3.</summary>
-		public bool uQ() { return iij == 768; }
-		public bool uX() { return iij >= 769 && !uE(); }
-		public bool uc() { return iij >= 770 && !uE(); }
-		public bool ut() { return iij == 771; }
-		public bool uE() { return a(iij); }
+		public bool IsSsl3() { return Version == 768; }
+		public bool IsTls10To12() { return Version >= 769 && !IsTls13(); }
+		public bool HasExplicitIv() { return Version >= 770 && !IsTls13(); }
+		public bool IsTls12() { return Version == 771; }
+		public bool IsTls13() { return IsTls13Version(Version); }
 		/// <summary>True while records are encrypted when written (uz) and read (Vk).</summary>
 		public bool uz() { return c.Active(); }
 		public bool Vk() { return iir.Active(); }
@@ -123,11 +123,11 @@ namespace CloudStorage {
 		public bool Vd() { return iir.J != null && iir.J.fx(); }
 
 		/// <summary>Copies another context's state into this one.</summary>
-		public void D(TlsContext other) {
+		public void CopyFrom(TlsContext other) {
 			if (other == this) return;
-			iij = other.iij; iik = other.iik; iim = other.iim; C = other.C; J = other.J; iir = other.iir; c = other.c; iiw = other.iiw; j = other.j; M = other.M;
-			iil = other.iil; d = other.d; iis = other.iis; iin = other.iin; iip = other.iip; O = other.O; iit = other.iit; f = other.f; W = other.W;
-			A = other.A; iix = other.iix; iio = other.iio; iiu = other.iiu; Q = other.Q; iiv = other.iiv; x = other.x; tempRsa = other.tempRsa;
+			Version = other.Version; OfferedVersion = other.OfferedVersion; ServerRandom = other.ServerRandom; ClientRandom = other.ClientRandom; SessionId = other.SessionId; iir = other.iir; c = other.c; iiw = other.iiw; j = other.j; IsClient = other.IsClient;
+			MasterSecret = other.MasterSecret; Psk = other.Psk; ExporterSecret = other.ExporterSecret; PeerCertificate = other.PeerCertificate; LocalCertificate = other.LocalCertificate; ClientTrafficKey = other.ClientTrafficKey; ClientTrafficIv = other.ClientTrafficIv; ServerTrafficKey = other.ServerTrafficKey; ServerTrafficIv = other.ServerTrafficIv;
+			RetryCookie = other.RetryCookie; RetryGroup = other.RetryGroup; iio = other.iio; PeerSignatureScheme = other.PeerSignatureScheme; LocalSignatureScheme = other.LocalSignatureScheme; CertificateRequestContext = other.CertificateRequestContext; x = other.x; tempRsa = other.tempRsa;
 		}
 		/// <summary>Settles what follows from the suite: the PRF hash selector.</summary>
 		public void Vy() {
@@ -136,17 +136,17 @@ namespace CloudStorage {
 		}
 
 		// ---- keys by side ----
-		private ConnectionContext2 Side(bool client) { return client == M ? c : iir; }
+		private ConnectionContext2 Side(bool client) { return client == IsClient ? c : iir; }
 		/// <summary>The client's write key and IV.</summary>
-		public void U(byte[] key, byte[] iv) { Side(true).Key = key; Side(true).Iv = iv; }
+		public void SetClientKey(byte[] key, byte[] iv) { Side(true).Key = key; Side(true).Iv = iv; }
 		/// <summary>The server's write key and IV.</summary>
-		public void b(byte[] key, byte[] iv) { Side(false).Key = key; Side(false).Iv = iv; }
+		public void SetServerKey(byte[] key, byte[] iv) { Side(false).Key = key; Side(false).Iv = iv; }
 		/// <summary>The client's and server's MAC keys (TLS 1.3: the finished keys).</summary>
-		public void T(byte[] clientMac, byte[] serverMac) { Side(true).MacKey = clientMac; Side(false).MacKey = serverMac; }
+		public void SetMacKeys(byte[] clientMac, byte[] serverMac) { Side(true).MacKey = clientMac; Side(false).MacKey = serverMac; }
 		/// <summary>The client's and server's AEAD implicit or static IVs.</summary>
-		public void l(byte[] clientIv, byte[] serverIv) { Side(true).StaticIv = clientIv; Side(false).StaticIv = serverIv; }
+		public void SetStaticIvs(byte[] clientIv, byte[] serverIv) { Side(true).StaticIv = clientIv; Side(false).StaticIv = serverIv; }
 		/// <summary>The suite keyed for one side's finished key (TLS 1.3 Finished).</summary>
-		public CipherSuiteNames p(bool ours) {
+		public CipherSuiteNames GetFinishedSuite(bool ours) {
 			ConnectionContext2 side = ours ? c : iir;
 			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.fW(), false);
 			s.Init(Constants.NoBytes, Constants.NoBytes, side.MacKey, Constants.NoBytes);
@@ -156,14 +156,14 @@ namespace CloudStorage {
 		// ---- PRF and hashes ----
 		private string PrfHash() { CipherSuiteNames s = iir.J ?? c.J; return s == null ? "" : s.fk(); }
 		/// <summary>The PRF over secret and a seed that holds the label.</summary>
-		public byte[] AA(byte[] secret, byte[] seed, int length) { return Prf(secret, seed, length, PrfHash()); }
+		public byte[] ComputePrfFromSeed(byte[] secret, byte[] seed, int length) { return Prf(secret, seed, length, PrfHash()); }
 		/// <summary>PRF(secret, label, seed) of length bytes.</summary>
-		public byte[] S(byte[] secret, byte[] label, byte[] seed, int length) { return Prf(secret, Asn1Node.Concat(label, seed), length, PrfHash()); }
+		public byte[] ComputePrf(byte[] secret, byte[] label, byte[] seed, int length) { return Prf(secret, Asn1Node.Concat(label, seed), length, PrfHash()); }
 		/// <summary>The 12-byte Finished verify data: PRF(master secret, label, handshake hash) with the suite's PRF hash.</summary>
-		public byte[] S(byte[] secret, byte[] label, byte[] digest, string hash) { return Prf(secret, Asn1Node.Concat(label, digest), 12, hash); }
+		public byte[] ComputeVerifyData(byte[] secret, byte[] label, byte[] digest, string hash) { return Prf(secret, Asn1Node.Concat(label, digest), 12, hash); }
 		private byte[] Prf(byte[] secret, byte[] seed, int length, string hash) {
-			if (string.IsNullOrEmpty(hash) && (ut() || uE())) hash = "SHA256";
-			if (uQ()) {
+			if (string.IsNullOrEmpty(hash) && (IsTls12() || IsTls13())) hash = "SHA256";
+			if (IsSsl3()) {
 				var ms = new System.IO.MemoryStream();
 				for (int i = 0; ms.Length < length; i++) {
 					byte[] salt = new byte[i + 1];
@@ -195,42 +195,42 @@ namespace CloudStorage {
 		}
 		private static byte[] Take(byte[] data, int length) { byte[] r = new byte[length]; Array.Copy(data, r, length); return r; }
 		/// <summary>The transcript hash: the suite's hash (TLS 1.2, 1.3), else MD5 and SHA-1 side by side.</summary>
-		public byte[] q(byte[] messages) {
+		public byte[] HashTranscript(byte[] messages) {
 			CipherSuiteNames s = iir.J ?? c.J;
-			if (s != null && (uE() || ut()) && s.fj().Length > 0) return HashFactory.I(uE() ? s.fj() : (s.fk().Length > 0 ? s.fk() : "SHA256")).ComputeHash(messages);
+			if (s != null && (IsTls13() || IsTls12()) && s.fj().Length > 0) return HashFactory.I(IsTls13() ? s.fj() : (s.fk().Length > 0 ? s.fk() : "SHA256")).ComputeHash(messages);
 			return HashFactory.I("MD5SHA1").ComputeHash(messages);
 		}
 		/// <summary>The TLS 1.3 CertificateVerify content over the transcript: ours (signing) or the peer's.</summary>
-		public byte[] r(byte[] messages, bool ours) {
-			bool client = ours == M;
+		public byte[] BuildCertificateVerifyContent(byte[] messages, bool ours) {
+			bool client = ours == IsClient;
 			byte[] spaces = new byte[64];
 			for (int i = 0; i < 64; i++) spaces[i] = 0x20;
-			return Asn1Node.Concat(spaces, Encoding.ASCII.GetBytes(client ? "TLS 1.3, client CertificateVerify" : "TLS 1.3, server CertificateVerify"), new byte[1], q(messages));
+			return Asn1Node.Concat(spaces, Encoding.ASCII.GetBytes(client ? "TLS 1.3, client CertificateVerify" : "TLS 1.3, server CertificateVerify"), new byte[1], HashTranscript(messages));
 		}
 
 		// ---- signatures ----
 		private static string SchemeHash(int scheme) { return HostNameMatcher.SchemeHash(scheme); }
 		private static bool IsPss(int scheme) { return (scheme >= 0x0804 && scheme <= 0x0806) || (scheme >= 0x0809 && scheme <= 0x080b); }
 		/// <summary>Verifies the peer's CertificateVerify: TLS 1.3 content with the scheme iiu, else a hash (or MD5+SHA-1).</summary>
-		public bool Ay(byte[] data, byte[] signature, string hashName) {
-			if (uE()) {
-				string hash = SchemeHash(iiu);
-				return VerifyWith(iin, HashFactory.I(hash).ComputeHash(data), signature, hash, IsPss(iiu));
+		public bool VerifyCertificateVerify(byte[] data, byte[] signature, string hashName) {
+			if (IsTls13()) {
+				string hash = SchemeHash(PeerSignatureScheme);
+				return VerifyWith(PeerCertificate, HashFactory.I(hash).ComputeHash(data), signature, hash, IsPss(PeerSignatureScheme));
 			}
-			return VerifyWith(iin, data, signature, hashName, false);
+			return VerifyWith(PeerCertificate, data, signature, hashName, false);
 		}
 		/// <summary>Verifies the peer's key exchange signature over a hash.</summary>
-		public bool o(byte[] digest, byte[] signature, string hashName, bool pss) { return VerifyWith(iin, digest, signature, hashName, pss); }
+		public bool VerifyKeyExchangeSignature(byte[] digest, byte[] signature, string hashName, bool pss) { return VerifyWith(PeerCertificate, digest, signature, hashName, pss); }
 		/// <summary>Signs with our key: TLS 1.3 content with our scheme Q, else a hash (MD5+SHA-1 for RSA before TLS 1.2).</summary>
-		public byte[] o(byte[] data) {
-			PrivateKeyInfo key = iip == null || iip.Entry() == null ? null : iip.Entry().PrivateKey;
+		public byte[] Sign(byte[] data) {
+			PrivateKeyInfo key = LocalCertificate == null || LocalCertificate.Entry() == null ? null : LocalCertificate.Entry().PrivateKey;
 			if (key == null) throw new ApiException(271, "The certificate has no private key.");
 			string hash; bool pss = false;
-			if (uE()) { hash = SchemeHash(Q); pss = IsPss(Q); data = HashFactory.I(hash).ComputeHash(data); }
+			if (IsTls13()) { hash = SchemeHash(LocalSignatureScheme); pss = IsPss(LocalSignatureScheme); data = HashFactory.I(hash).ComputeHash(data); }
 			else hash = data.Length == 36 ? "MD5SHA1" : data.Length == 20 ? "SHA1" : data.Length == 48 ? "SHA384" : data.Length == 64 ? "SHA512" : "SHA256";
 			if (key.Rsa.HasValue) return pss ? RsaMath.SignPss(key.Rsa.Value, data, hash) : RsaMath.SignPkcs1(key.Rsa.Value, data, hash);
 			if (key.IsEc()) {
-				EcPublicKey pub = (EcPublicKey)iip.Entry().PublicKey();
+				EcPublicKey pub = (EcPublicKey)LocalCertificate.Entry().PublicKey();
 				return EcCurve.ForOid(pub.CurveOid()).Sign(data, EcScalar(key));
 			}
 			throw new ApiException(271, "Unsupported private key algorithm for signing.");
@@ -254,38 +254,38 @@ namespace CloudStorage {
 
 		// ---- RSA key transport ----
 		/// <summary>A temporary RSA key (RSA export key exchange).</summary>
-		public void v(RSAParameters key) { tempRsa = key; }
+		public void SetTemporaryRsaKey(RSAParameters key) { tempRsa = key; }
 		/// <summary>Encrypts the pre-master secret with the server's key into a ClientKeyExchange (with its length in TLS).</summary>
-		public void v(byte[] preMasterSecret, ByteReader message) {
+		public void WriteEncryptedPreMaster(byte[] preMasterSecret, ByteReader message) {
 			RSAParameters key;
 			if (tempRsa.HasValue) key = tempRsa.Value;
 			else {
-				RsaPublicKey rsa = iin == null || iin.Entry() == null ? null : iin.Entry().PublicKey() as RsaPublicKey;
+				RsaPublicKey rsa = PeerCertificate == null || PeerCertificate.Entry() == null ? null : PeerCertificate.Entry().PublicKey() as RsaPublicKey;
 				if (rsa == null) throw new ApiException(276, "The server certificate has no RSA key.");
 				key = rsa.Parameters();
 			}
 			byte[] encrypted = RsaMath.Encrypt(key, preMasterSecret);
-			if (uX()) message.WriteUInt16(encrypted.Length);
+			if (IsTls10To12()) message.WriteUInt16(encrypted.Length);
 			message.Write(encrypted);
 		}
 		/// <summary>Decrypts an encrypted pre-master secret with our key (48 random bytes when it does not decrypt).</summary>
-		public byte[] U(byte[] encrypted) {
+		public byte[] DecryptPreMaster(byte[] encrypted) {
 			RSAParameters? key = tempRsa;
-			if (!key.HasValue && iip != null && iip.Entry() != null && iip.Entry().PrivateKey != null) key = iip.Entry().PrivateKey.Rsa;
+			if (!key.HasValue && LocalCertificate != null && LocalCertificate.Entry() != null && LocalCertificate.Entry().PrivateKey != null) key = LocalCertificate.Entry().PrivateKey.Rsa;
 			if (!key.HasValue) throw new ApiException(271, "The certificate has no RSA private key.");
 			byte[] plain = RsaMath.Decrypt(key.Value, encrypted);
 			return plain.Length == 48 ? plain : HashFactory.mm(48);
 		}
 
 		/// <summary>The strength of the key exchange in bits.</summary>
-		public int VA() {
+		public int GetKeyExchangeBits() {
 			if (j != null) return j.Bits();
-			PublicKeyInfo key = iin == null || iin.Entry() == null ? null : iin.Entry().PublicKey();
+			PublicKeyInfo key = PeerCertificate == null || PeerCertificate.Entry() == null ? null : PeerCertificate.Entry().PublicKey();
 			return key == null ? 0 : key.KeyBits();
 		}
 		/// <summary>The session of this context, to resume.</summary>
-		public SessionState VG() {
-			return new SessionTicket { Id = J, MasterSecret = iil, Version = iij, Suite = iir.J == null ? 0 : iir.J.fW() };
+		public SessionState ToSession() {
+			return new SessionTicket { Id = SessionId, MasterSecret = MasterSecret, Version = Version, Suite = iir.J == null ? 0 : iir.J.fW() };
 		}
 	}
 }

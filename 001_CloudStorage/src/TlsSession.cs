@@ -315,10 +315,10 @@ namespace CloudStorage {
 			byte[] signature = body.ReadBytes(body.ReadUInt16());
 			byte[] content = Asn1Node.Concat(Encoding.ASCII.GetBytes(new string(' ', 64) + "TLS 1.3, server CertificateVerify"), new byte[] { 0 }, TranscriptHash());
 			TlsContext context = new TlsContext();
-			context.iij = 772;
-			context.iiu = scheme;
-			context.iin = new CertificateHandle(serverCertificate);
-			if (!context.Ay(content, signature, "")) throw new ApiException(1999, "The server's TLS CertificateVerify signature does not verify.");
+			context.Version = 772;
+			context.PeerSignatureScheme = scheme;
+			context.PeerCertificate = new CertificateHandle(serverCertificate);
+			if (!context.VerifyCertificateVerify(content, signature, "")) throw new ApiException(1999, "The server's TLS CertificateVerify signature does not verify.");
 		}
 
 		/// <summary>The server's certificate (DER), once received.</summary>
