@@ -66,51 +66,51 @@ namespace CloudStorage {
 		public static CipherSuiteNames ForCode(int code, bool encrypting) { Entry e = Find(code); return e == null ? null : new CipherSuiteNames(e, encrypting); }
 
 		// ---- catalog ----
-		public int fW() { return entry.Code; }
-		public string fs() { return entry.Name; }
+		public int GetCode() { return entry.Code; }
+		public string GetSuiteName() { return entry.Name; }
 		public override string ToString() { return entry.Name; }
 		/// <summary>The key exchange kind.</summary>
-		public int M() { return entry.Kx; }
-		public string n() { return entry.KxName; }
+		public int GetKeyExchangeKind() { return entry.Kx; }
+		public string GetKeyExchangeName() { return entry.KxName; }
 		/// <summary>The cipher's name.</summary>
-		public string v() { return entry.Cipher; }
+		public string GetCipherName() { return entry.Cipher; }
 		/// <summary>The key length.</summary>
-		public int p() { return entry.KeyLen; }
+		public int GetKeyLength() { return entry.KeyLen; }
 		/// <summary>The IV (block) length.</summary>
-		public int x() { return entry.Cipher == "AESGCM" ? 12 : entry.IvLen; }
+		public int GetIvLength() { return entry.Cipher == "AESGCM" ? 12 : entry.IvLen; }
 		/// <summary>The MAC hash and its length.</summary>
-		public string fI() { return entry.Aead ? entry.Prf : entry.Mac; }
-		public int T() { return HashFactory.I(fI()).HashSize / 8; }
+		public string GetMacHash() { return entry.Aead ? entry.Prf : entry.Mac; }
+		public int GetMacLength() { return HashFactory.I(GetMacHash()).HashSize / 8; }
 		/// <summary>The hash of the TLS 1.2 PRF (empty: the MD5/SHA-1 PRF of the older versions) and of HKDF.</summary>
-		public string fk() { return entry.Prf; }
-		public string fj() { return entry.Prf.Length > 0 ? entry.Prf : "SHA256"; }
+		public string GetPrfHash() { return entry.Prf; }
+		public string GetHkdfHash() { return entry.Prf.Length > 0 ? entry.Prf : "SHA256"; }
 		/// <summary>The lowest version that may use the suite.</summary>
-		public int fT() { return entry.MinVersion; }
-		public bool fE() { return entry.Aead; }
+		public int GetMinVersion() { return entry.MinVersion; }
+		public bool IsAead() { return entry.Aead; }
 		/// <summary>True for a stream cipher (none of the suites offered).</summary>
-		public bool ff() { return false; }
-		public bool fx() { return entry.Export; }
-		public int Y() { return entry.ExportKeyLen; }
+		public bool IsStreamCipher() { return false; }
+		public bool IsExport() { return entry.Export; }
+		public int GetExportKeyLength() { return entry.ExportKeyLen; }
 		/// <summary>True for an elliptic-curve key exchange (ephemeral or fixed), and for a fixed one.</summary>
-		public bool fM() { return entry.Kx >= 11 && entry.Kx <= 15; }
-		public bool fn() { return entry.Kx == 13 || entry.Kx == 14; }
+		public bool IsEllipticCurve() { return entry.Kx >= 11 && entry.Kx <= 15; }
+		public bool IsFixedEllipticCurve() { return entry.Kx == 13 || entry.Kx == 14; }
 		/// <summary>True for an anonymous key exchange (no server certificate).</summary>
-		public bool fp() { return entry.Kx == 7 || entry.Kx == 15; }
+		public bool IsAnonymous() { return entry.Kx == 7 || entry.Kx == 15; }
 		/// <summary>True when the server authenticates with RSA.</summary>
-		public bool fO() { return entry.Kx == 1 || entry.Kx == 2 || entry.Kx == 5 || entry.Kx == 12 || entry.Kx == 14; }
+		public bool UsesRsaAuthentication() { return entry.Kx == 1 || entry.Kx == 2 || entry.Kx == 5 || entry.Kx == 12 || entry.Kx == 14; }
 		/// <summary>The AEAD tag length.</summary>
-		public int D() { return 16; }
+		public int GetTagLength() { return 16; }
 
 		/// <summary>The name of a suite code.</summary>
-		public static string K(int code) { Entry e = Find(code); return e == null ? "Unknown (0x" + (code & 0xFFFF).ToString("X4") + ")" : e.Name; }
-		public static string GetName(int code) { return K(code); }
+		public static string GetNameOrCode(int code) { Entry e = Find(code); return e == null ? "Unknown (0x" + (code & 0xFFFF).ToString("X4") + ")" : e.Name; }
+		public static string GetName(int code) { return GetNameOrCode(code); }
 		/// <summary>True for an elliptic-curve suite code.</summary>
-		public static bool e(int code) { Entry en = Find(code); return en != null && en.Kx >= 11 && en.Kx <= 15; }
-		public static bool H(int[] codes) { foreach (int c in codes) if (e(c)) return true; return false; }
+		public static bool IsEllipticCurveCode(int code) { Entry en = Find(code); return en != null && en.Kx >= 11 && en.Kx <= 15; }
+		public static bool AnyEllipticCurve(int[] codes) { foreach (int c in codes) if (IsEllipticCurveCode(c)) return true; return false; }
 
 		/// <summary>The suites offered for a version: config ("" or "*": all; else names or hex codes, comma separated),
 		/// anonymous ones only when weak ones are allowed, TLS 1.3 ones only up to the versions that the mask enables.</summary>
-		public static int[] C(string config, int version, bool allowWeak, int versionMask, bool fipsOnly) {
+		public static int[] GetOfferedSuites(string config, int version, bool allowWeak, int versionMask, bool fipsOnly) {
 			var list = new List<int>();
 			bool only13 = versionMask == 12288;
 			foreach (Entry e in Catalog) {
@@ -136,7 +136,7 @@ namespace CloudStorage {
 
 		/// <summary>The server's choice among the offered suites (client order): supported, configured, within the version,
 		/// matching the certificate's key (RSA or EC), an elliptic-curve one only with a common group.</summary>
-		public static CipherSuiteNames k(int[] offered, CertificateHandle certificate, ObjectList2 groups, string config, bool authenticateClients, bool allowWeak, bool tls13, int version) {
+		public static CipherSuiteNames ChooseServerSuite(int[] offered, CertificateHandle certificate, ObjectList2 groups, string config, bool authenticateClients, bool allowWeak, bool tls13, int version) {
 			int keyType = certificate == null ? 0 : certificate.KeyType();
 			foreach (int code in offered) {
 				Entry e = Find(code);
@@ -165,15 +165,15 @@ namespace CloudStorage {
 			transform = encrypting ? alg.CreateEncryptor(key, iv) : alg.CreateDecryptor(key, iv);
 		}
 		/// <summary>The cipher key (for logs).</summary>
-		public byte[] q() { return key; }
+		public byte[] GetCipherKey() { return key; }
 		/// <summary>The MAC key.</summary>
-		public byte[] fC() { return macKey; }
+		public byte[] GetMacKey() { return macKey; }
 		/// <summary>The AEAD implicit IV of TLS 1.2.</summary>
-		public byte[] H() { return salt; }
+		public byte[] GetImplicitIv() { return salt; }
 		/// <summary>Sets the nonce, additional data and (for decryption) the tag of the next AEAD operation.</summary>
-		public void W(byte[] aeadNonce, byte[] additionalData, byte[] expectedTag) { nonce = aeadNonce; aad = additionalData; tag = expectedTag; }
+		public void SetAeadInputs(byte[] aeadNonce, byte[] additionalData, byte[] expectedTag) { nonce = aeadNonce; aad = additionalData; tag = expectedTag; }
 		/// <summary>Encrypts a record's payload (AEAD: ciphertext and tag).</summary>
-		public byte[] I(byte[] plain) {
+		public byte[] Encrypt(byte[] plain) {
 			if (entry.Aead) return gcm.Encrypt(nonce, aad, plain);
 			if (transform == null) return plain;
 			byte[] r = new byte[plain.Length];
@@ -181,7 +181,7 @@ namespace CloudStorage {
 			return r;
 		}
 		/// <summary>Decrypts a record's payload (AEAD: checks the tag set by W).</summary>
-		public byte[] b(byte[] cipherText) {
+		public byte[] Decrypt(byte[] cipherText) {
 			if (entry.Aead) return gcm.Decrypt(nonce, aad, cipherText, tag);
 			if (transform == null) return cipherText;
 			if (cipherText.Length % entry.IvLen != 0) throw new CryptographicException("Encrypted data is not a whole number of blocks.");
@@ -190,23 +190,23 @@ namespace CloudStorage {
 			return r;
 		}
 		/// <summary>The HMAC of data with the MAC key.</summary>
-		public byte[] x(byte[] data) { return HashFactory.HMAC(fI(), macKey, data); }
+		public byte[] ComputeMac(byte[] data) { return HashFactory.HMAC(GetMacHash(), macKey, data); }
 		/// <summary>The SSL 3.0 MAC pads of the MAC hash.</summary>
-		public byte[] fG() { return fI() == "MD5" ? ihl : ihm; }
-		public byte[] fv() { return fI() == "MD5" ? P : ihn; }
+		public byte[] GetPad1() { return GetMacHash() == "MD5" ? Md5Pad1 : Sha1Pad1; }
+		public byte[] GetPad2() { return GetMacHash() == "MD5" ? Md5Pad2 : Sha1Pad2; }
 
 		// ---- statics: SSL 3.0 pads, HKDF ----
 		/// <summary>SSL 3.0 pads: MD5 pad1 (ihl) and pad2 (P), SHA-1 pad1 (ihm) and pad2 (ihn).</summary>
-		public static readonly byte[] ihl = Fill(0x36, 48), P = Fill(0x5c, 48), ihm = Fill(0x36, 40), ihn = Fill(0x5c, 40);
+		public static readonly byte[] Md5Pad1 = Fill(0x36, 48), Md5Pad2 = Fill(0x5c, 48), Sha1Pad1 = Fill(0x36, 40), Sha1Pad2 = Fill(0x5c, 40);
 		private static byte[] Fill(byte v, int n) { byte[] r = new byte[n]; for (int i = 0; i < n; i++) r[i] = v; return r; }
 
 		/// <summary>HKDF-Extract(salt, ikm).</summary>
-		public static byte[] l(string hash, byte[] salt, byte[] ikm) {
+		public static byte[] HkdfExtract(string hash, byte[] salt, byte[] ikm) {
 			if (salt == null || salt.Length == 0) salt = new byte[HashFactory.I(hash).HashSize / 8];
 			return HashFactory.HMAC(hash, salt, ikm ?? Constants.NoBytes);
 		}
 		/// <summary>HKDF-Expand-Label(secret, label, context, length) with the "tls13 " prefix (prefix kind 0).</summary>
-		public static byte[] J(string hash, byte[] secret, byte[] label, byte[] context, int length, int prefixKind) {
+		public static byte[] HkdfExpandLabel(string hash, byte[] secret, byte[] label, byte[] context, int length, int prefixKind) {
 			byte[] fullLabel = Asn1Node.Concat(Encoding.ASCII.GetBytes("tls13 "), label);
 			var info = new MemoryStream();
 			info.WriteByte((byte)(length >> 8)); info.WriteByte((byte)length);
@@ -215,8 +215,8 @@ namespace CloudStorage {
 			return Expand(hash, secret, info.ToArray(), length);
 		}
 		/// <summary>Derive-Secret(secret, label, transcript hash).</summary>
-		public static byte[] e(string hash, byte[] secret, byte[] label, byte[] transcriptHash, int prefixKind) {
-			return J(hash, secret, label, transcriptHash, HashFactory.I(hash).HashSize / 8, prefixKind);
+		public static byte[] DeriveSecret(string hash, byte[] secret, byte[] label, byte[] transcriptHash, int prefixKind) {
+			return HkdfExpandLabel(hash, secret, label, transcriptHash, HashFactory.I(hash).HashSize / 8, prefixKind);
 		}
 		private static byte[] Expand(string hash, byte[] prk, byte[] info, int length) {
 			var output = new MemoryStream();

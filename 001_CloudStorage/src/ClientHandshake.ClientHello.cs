@@ -164,7 +164,7 @@ namespace CloudStorage {
 			string SupportedCipherNames = "";
 			string SignatureNames = "";
 			for (int NameIndex = 0; NameIndex < OfferedCipherSuites.Length; NameIndex++) {
-				string CipherName = CipherSuiteNames.K(OfferedCipherSuites[NameIndex]);
+				string CipherName = CipherSuiteNames.GetNameOrCode(OfferedCipherSuites[NameIndex]);
 				// Unrecognised suites are left out, so the names passed to v hold only suites that
 				// CipherSuiteNames can name.
 				if (!CipherName.StartsWith("Unknown", StringComparison.Ordinal)) {
@@ -245,16 +245,16 @@ namespace CloudStorage {
 			if (bvp && ServerSignatureScheme == 0) {
 				await c(40, "Cannot find a matching signature scheme.");
 			}
-			CipherSuiteNames CipherSuite = CipherSuiteNames.k(OfferedCipherSuites, bur, bvp ? MatchedGroups : MatchedPeerGroups, buz, buq, bvg, bvp, CO());
+			CipherSuiteNames CipherSuite = CipherSuiteNames.ChooseServerSuite(OfferedCipherSuites, bur, bvp ? MatchedGroups : MatchedPeerGroups, buz, buq, bvg, bvp, CO());
 			if (CipherSuite == null) {
 				await cM(2, 40);
 				throw new ApiException(278, "Could not agree on a cipher suite");
 			}
 			// The chosen suite can force a fallback. If it does not report 772, bvp is dropped and
 			// the suite's version becomes the selected one.
-			if (bvp && CipherSuite.fT() != 772) {
+			if (bvp && CipherSuite.GetMinVersion() != 772) {
 				bvp = false;
-				SelectedId = (short)(CipherSuite.fT() & 0xFFFF);
+				SelectedId = (short)(CipherSuite.GetMinVersion() & 0xFFFF);
 				bun.Version = SelectedId;
 			}
 			ReportSslStatus(IS(SelectedId));
@@ -318,7 +318,7 @@ namespace CloudStorage {
 						bup.Write(KeyShareBytes);
 						// The retry always asks for the first entry of MatchedGroups, which
 						// follows the client's supported-groups order.
-						await SendHelloRetryRequest(bun, CipherSuite.fW(), (int)MatchedGroups[0]);
+						await SendHelloRetryRequest(bun, CipherSuite.GetCode(), (int)MatchedGroups[0]);
 						return;
 					}
 					await c(50, "Invalid key share for DHE group.");
@@ -339,11 +339,11 @@ namespace CloudStorage {
 				bun.j.uj(SelectedKeyShare);
 				SelectedKeyShare = null;
 				KeyShareState = null;
-			} else if (CipherSuite.fM()) {
+			} else if (CipherSuite.IsEllipticCurve()) {
 				int ServerGroup;
 				// Suites for which fn() holds take the group from the certificate's own key. Other
 				// suites use the first group shared with the client.
-				if (CipherSuite.fn()) {
+				if (CipherSuite.IsFixedEllipticCurve()) {
 					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).fco);
 				} else if (MatchedPeerGroups.Count == 0) {
 					await cM(2, 40);

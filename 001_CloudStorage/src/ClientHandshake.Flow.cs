@@ -83,7 +83,7 @@ namespace CloudStorage
                     CipherList[CipherIndex] = Input.ReadUInt24();
                 }
                 Engine.ReportSslStatus(ClientHandshake.In(CipherList));
-                CipherSuiteInfo = CipherSuiteNames.k(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
+                CipherSuiteInfo = CipherSuiteNames.ChooseServerSuite(CipherList, Engine.bur, null, Engine.buz, Engine.buq, Engine.bvg, false, Engine.CO());
                 if (CipherSuiteInfo == null)
                 {
                     // The alert goes out before the exception so the peer learns why the
@@ -258,7 +258,7 @@ namespace CloudStorage
                 {
                     Engine.pf();
                     await Engine.II(Engine.bun);
-                    if (Engine.buq && !Engine.bun.iir.J.fp())
+                    if (Engine.buq && !Engine.bun.iir.J.IsAnonymous())
                     {
                         await Engine.pK();
                     }
@@ -268,7 +268,7 @@ namespace CloudStorage
                     Engine.Ix(true);
                     // The next expected state depends on the same condition that decided whether
                     // the extra step at 236 ran.
-                    Engine.buo = (Engine.buq && !Engine.bun.iir.J.fp()) ? 3 : 8;
+                    Engine.buo = (Engine.buq && !Engine.bun.iir.J.IsAnonymous()) ? 3 : 8;
                     return;
                 }
                 Engine.buo = 8;
@@ -291,12 +291,12 @@ namespace CloudStorage
                 // its exception would replace the earlier one.
                 try
                 {
-                    if (Engine.bur != null && !Engine.bun.iir.J.fp())
+                    if (Engine.bur != null && !Engine.bun.iir.J.IsAnonymous())
                     {
                         await Engine.pX();
                     }
                     await Engine.pv();
-                    if (Engine.buq && !Engine.bun.iir.J.fp())
+                    if (Engine.buq && !Engine.bun.iir.J.IsAnonymous())
                     {
                         await Engine.pS();
                     }
@@ -477,7 +477,7 @@ namespace CloudStorage
                     {
                         await Engine.c(47, "Cipher suite invalid.");
                     }
-                    Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.K(CipherSuiteId));
+                    Engine.ReportSslStatus("Selected cipher suite: " + CipherSuiteNames.GetNameOrCode(CipherSuiteId));
                     Engine.bun.iir.v(CipherSuiteId);
                     Engine.bun.c.v(CipherSuiteId);
                     CompressionMethod = Input.ReadUInt8();

@@ -12,55 +12,55 @@ namespace CloudStorage {
             CipherSuiteNames suite = SecurityContext.iir.J;
             // The zero block has hash length, e.g. 32 bytes when T() is 32. It stands in for a
             // missing PSK and is also the input for the master-secret extract.
-            byte[] zeros = new byte[suite.T()];
+            byte[] zeros = new byte[suite.GetMacLength()];
             if (SecurityContext.Psk == null) {
                 SecurityContext.Psk = zeros;
             }
             LogHexDump("PSK", SecurityContext.Psk);
-            byte[] earlySecret = CipherSuiteNames.l(suite.fj(), SecurityContext.Psk, zeros);
+            byte[] earlySecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), SecurityContext.Psk, zeros);
             // Key-log lines are written only when KeyLogFile is non-empty, each tagged with the
             // client random C.
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.ClientRandom, earlySecret);
             LogHexDump("Tls13_EarlySecret", earlySecret);
-            byte[] emptyHash = HashFactory.b(suite.fI()).ComputeHash(CharsetHolder.awa);
+            byte[] emptyHash = HashFactory.b(suite.GetMacHash()).ComputeHash(CharsetHolder.awa);
             LogHexDump("h0", emptyHash);
             byte[] derivedSecret = earlySecret;
             // Derived from the early secret with the hash of the empty input, before being
             // combined with sharedSecret. The same step on handshakeSecret yields masterDerived.
-            derivedSecret = CipherSuiteNames.e(suite.fj(), earlySecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
+            derivedSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), earlySecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             LogHexDump("preHandshakeSecret", derivedSecret);
-            byte[] handshakeSecret = CipherSuiteNames.l(suite.fj(), derivedSecret, sharedSecret);
+            byte[] handshakeSecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), derivedSecret, sharedSecret);
             LogHexDump("Tls13_HandshakeSecret", handshakeSecret);
             if (LogHandshakeBytes) LogHexDump("h2 bytes:", HandshakeMessages.ToArray());
             // The transcript is hashed as it stands now. No later handshake message may be
             // appended before this point, or both handshake traffic secrets change.
             byte[] transcriptHash = SecurityContext.HashTranscript(HandshakeMessages.ToArray());
             LogHexDump("h2", transcriptHash);
-            ClientHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ClientHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
+            ClientHandshakeTrafficSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.ClientHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ClientHandshakeTrafficSecret);
             LogHexDump("Tls13_ClientHandshakeTrafficSecret", ClientHandshakeTrafficSecret);
-            ServerHandshakeTrafficSecret = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
+            ServerHandshakeTrafficSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
             if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
             // Key length comes from p() and IV length from x(), both with an empty context.
-            byte[] clientKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
+            byte[] clientKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeKey", clientKey);
-            byte[] clientIv = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
+            byte[] clientIv = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.GetIvLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeIV", clientIv);
-            byte[] serverKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.p(), HostNameMatcher.LabelPrefixKind);
+            byte[] serverKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeKey", serverKey);
-            byte[] serverIv = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.x(), HostNameMatcher.LabelPrefixKind);
+            byte[] serverIv = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.GetIvLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ServerHandshakeIV", serverIv);
-            byte[] masterDerived = CipherSuiteNames.e(suite.fj(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
+            byte[] masterDerived = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.DerivedLabel, emptyHash, HostNameMatcher.LabelPrefixKind);
             // Extracting with the zero block gives the master secret.
-            SecurityContext.MasterSecret = CipherSuiteNames.l(suite.fj(), masterDerived, zeros);
+            SecurityContext.MasterSecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), masterDerived, zeros);
             LogHexDump("MasterSecret", SecurityContext.MasterSecret);
             SecurityContext.SetClientKey(clientKey, clientIv);
             SecurityContext.SetServerKey(serverKey, serverIv);
             // Finished keys have hash length and use the same empty context as the keys and IVs.
-            byte[] clientFinishedKey = CipherSuiteNames.J(suite.fj(), ClientHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
+            byte[] clientFinishedKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.GetMacLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("client_finished_key", clientFinishedKey);
-            byte[] serverFinishedKey = CipherSuiteNames.J(suite.fj(), ServerHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.T(), HostNameMatcher.LabelPrefixKind);
+            byte[] serverFinishedKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ServerHandshakeTrafficSecret, HostNameMatcher.FinishedLabel, CharsetHolder.awa, suite.GetMacLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("server_finished_key", serverFinishedKey);
             SecurityContext.SetMacKeys(clientFinishedKey, serverFinishedKey);
             SecurityContext.SetStaticIvs(clientIv, serverIv);
@@ -196,7 +196,7 @@ namespace CloudStorage {
             byte[] preMasterSecret;
             // For suite kinds 13 and 14, the key from Certificate is handed to the exchange before
             // the secret is computed.
-            if (SecurityContext.iir.J.M() == 14 || SecurityContext.iir.J.M() == 13) {
+            if (SecurityContext.iir.J.GetKeyExchangeKind() == 14 || SecurityContext.iir.J.GetKeyExchangeKind() == 13) {
                 ServerKey serverKey = (ServerKey) ChainValidator.EcKeyOf(Certificate);
                 ((IKeyExchange) (object) (SecurityContext.j)).n(serverKey);
             }
@@ -352,7 +352,7 @@ namespace CloudStorage {
                 this.WriteExtension(extensions, 13, schemes.ToArray(), 2);
             }
             else {
-                bool hasEccSuites = CipherSuiteNames.H(this.CipherSuites);
+                bool hasEccSuites = CipherSuiteNames.AnyEllipticCurve(this.CipherSuites);
                 if (hasEccSuites) {
                     ByteReader curves = new ByteReader();
                     string[] curveNames = StringUtil2.SplitBy(SupportedGroups, ",", true, false);
@@ -416,8 +416,8 @@ namespace CloudStorage {
         }
 
         private void RestoreHandshakeState(TlsContext context) {
-            context.iir.v(context.iir.J.fW());
-            context.c.v(context.c.J.fW());
+            context.iir.v(context.iir.J.GetCode());
+            context.c.v(context.c.J.GetCode());
             context.SetClientKey(context.ClientTrafficKey, context.ClientTrafficIv);
             context.SetServerKey(context.ServerTrafficKey, context.ServerTrafficIv);
             context.SetStaticIvs(context.ClientTrafficIv, context.ServerTrafficIv);
@@ -443,15 +443,15 @@ namespace CloudStorage {
                 byte[] hash = context.HashTranscript(messages);
                 LogHexDump("hash", hash);
                 CipherSuiteNames macSuite = context.GetFinishedSuite(fromClient);
-                LogHexDump("cipher hmac base key", macSuite.fC());
-                return macSuite.x(hash);
+                LogHexDump("cipher hmac base key", macSuite.GetMacKey());
+                return macSuite.ComputeMac(hash);
             }
             else {
                 byte[] digest = context.HashTranscript(messages);
                 CipherSuiteNames suite = context.c.J;
                 // If c has no suite yet, the iir suite supplies fk().
                 if (suite == null) suite = context.iir.J;
-                return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.fk());
+                return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.GetPrfHash());
             }
         }
 
@@ -468,8 +468,8 @@ namespace CloudStorage {
                 data.Write(sender);
             }
             data.Write(masterSecret);
-            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.P, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.ihl));
-            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.ihn, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.ihm));
+            byte[] md5Hash = this.HashWithSeed(md5, masterSecret, CipherSuiteNames.Md5Pad2, HashWithFinal(md5, data.ToArray(), CipherSuiteNames.Md5Pad1));
+            byte[] sha1Hash = this.HashWithSeed(sha1, masterSecret, CipherSuiteNames.Sha1Pad2, HashWithFinal(sha1, data.ToArray(), CipherSuiteNames.Sha1Pad1));
             return HostNameMatcher.Concat(md5Hash, sha1Hash);
         }
 
@@ -561,14 +561,14 @@ namespace CloudStorage {
             // seed.
             byte[] label = context.IsSsl3() ? CharsetHolder.awa : HostNameMatcher.KeyExpansionLabel;
             byte[] seed = HostNameMatcher.Concat(context.ServerRandom, context.ClientRandom);
-            if (suite.fE()) {
+            if (suite.IsAead()) {
                 // Two keys plus two 4-byte IVs, so 16-byte keys give a 40-byte block. No MAC keys
                 // are taken, and the IV passed with each key is empty.
-                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 2 * (suite.p() + 4));
+                byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 2 * (suite.GetKeyLength() + 4));
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientKey = reader.ReadBytes(suite.p());
-                byte[] serverKey = reader.ReadBytes(suite.p());
+                byte[] clientKey = reader.ReadBytes(suite.GetKeyLength());
+                byte[] serverKey = reader.ReadBytes(suite.GetKeyLength());
                 byte[] clientIv = reader.ReadBytes(4);
                 byte[] serverIv = reader.ReadBytes(4);
                 context.SetClientKey(clientKey, CharsetHolder.awa);
@@ -581,22 +581,22 @@ namespace CloudStorage {
                 byte[] keyBlock = context.ComputePrf(masterSecret, label, seed, 256);
                 LogHexDump("Key Block", keyBlock);
                 ByteReader reader = new ByteReader(keyBlock);
-                byte[] clientMacKey = reader.ReadBytes(suite.T());
+                byte[] clientMacKey = reader.ReadBytes(suite.GetMacLength());
                 LogHexDump("Client MAC Key", clientMacKey);
-                byte[] serverMacKey = reader.ReadBytes(suite.T());
+                byte[] serverMacKey = reader.ReadBytes(suite.GetMacLength());
                 LogHexDump("Server MAC Key", serverMacKey);
-                byte[] clientKey = reader.ReadBytes(suite.p());
-                byte[] serverKey = reader.ReadBytes(suite.p());
+                byte[] clientKey = reader.ReadBytes(suite.GetKeyLength());
+                byte[] serverKey = reader.ReadBytes(suite.GetKeyLength());
                 // When fx() holds, final keys of length Y() are re-derived with the client random
                 // first. The IVs then come from a separate 2*x() block, not from the key block.
-                if (suite.fx()) {
+                if (suite.IsExport()) {
                     seed = HostNameMatcher.Concat(context.ClientRandom, context.ServerRandom);
-                    clientKey = context.ComputePrf(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.Y());
-                    serverKey = context.ComputePrf(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.Y());
-                    reader = new ByteReader(context.ComputePrf(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.x()));
+                    clientKey = context.ComputePrf(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.GetExportKeyLength());
+                    serverKey = context.ComputePrf(serverKey, HostNameMatcher.ServerWriteKeyLabel, seed, suite.GetExportKeyLength());
+                    reader = new ByteReader(context.ComputePrf(CharsetHolder.awa, HostNameMatcher.IvBlockLabel, seed, 2 * suite.GetIvLength()));
                 }
-                byte[] clientIv = reader.ReadBytes(suite.x());
-                byte[] serverIv = reader.ReadBytes(suite.x());
+                byte[] clientIv = reader.ReadBytes(suite.GetIvLength());
+                byte[] serverIv = reader.ReadBytes(suite.GetIvLength());
                 LogHexDump("Client Encryption Key", clientKey);
                 LogHexDump("Server Encryption Key", serverKey);
                 LogHexDump("Client IV", clientIv);

@@ -77,7 +77,7 @@ namespace CloudStorage
             // Key exchange types 13 and 14 take the static ECDH key from the certificate itself,
             // so no ServerKeyExchange follows; see OnServerKeyExchange, which rejects it for these
             // types.
-            if (bun.iir.J.M() == 13 || bun.iir.J.M() == 14)
+            if (bun.iir.J.GetKeyExchangeKind() == 13 || bun.iir.J.GetKeyExchangeKind() == 14)
             {
                 HandshakeHashContext keyHolder = HandshakeHashContext.W();
                 EcdhKeyExchange keyParams = (EcdhKeyExchange)(object)keyHolder;
@@ -163,7 +163,7 @@ namespace CloudStorage
             if (buo != 1)
                 await IV("ServerKeyExchange");
 
-            int keyExchangeType = bun.iir.J.M();
+            int keyExchangeType = bun.iir.J.GetKeyExchangeKind();
             switch (keyExchangeType)
             {
                 case 1:
@@ -316,10 +316,10 @@ namespace CloudStorage
             int endPosition = reader.GetPosition();
             int length = endPosition - startPosition;
             byte[] publicKey = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.fp())
+            if (!bun.iir.J.IsAnonymous())
             {
                 bool useSha2 = false;
-                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+                string hashName = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
                 if (bun.IsTls12())
                 {
                     int hashValue = reader.ReadUInt8();
@@ -387,15 +387,15 @@ namespace CloudStorage
             // the bytes passed to S.
             int length = endPosition - startPosition;
             byte[] signature = reader.CopyRange(startPosition, length);
-            if (!bun.iir.J.fp())
+            if (!bun.iir.J.IsAnonymous())
             {
-                string hashName = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+                string hashName = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
                 if (bun.IsTls12())
                 {
                     int hashCode = reader.ReadInt16();
                     // With this flag the default moves from MD5SHA1 to SHA256, or SHA384 when iio
                     // is 2, before the explicit code overrides it.
-                    if (bun.iir.J.fO())
+                    if (bun.iir.J.UsesRsaAuthentication())
                     {
                         hashName = "SHA256";
                         if (bun.iio == 2)

@@ -22,13 +22,13 @@ namespace CloudStorage {
 			record.WriteInt16(PreviousContext.Version);
 			record.WriteUInt16(length);
 			record.Write(data, offset, length);
-			return (context.J.x(record.ToArray()));
+			return (context.J.ComputeMac(record.ToArray()));
 		}
 
 		private byte[] BuildMacRecord(ConnectionContext2 context, byte[] data, int offset, int length, long sequence, byte contentType) {
 			CipherSuiteNames suite = context.J;
-			byte[] secret = suite.fC();
-			byte[] innerPad = suite.fG();
+			byte[] secret = suite.GetMacKey();
+			byte[] innerPad = suite.GetPad1();
 			// Capacity is the sum of what is written below, in order: secret, inner pad, 8 for the
 			// sequence, 1 for the type, 2 for the length, then the data. A 20-byte secret, 40-byte
 			// pad and 100 data bytes give 171.
@@ -39,9 +39,9 @@ namespace CloudStorage {
 			input.WriteByte((byte)(contentType));
 			input.WriteUInt16(length);
 			input.Write(data, offset, length);
-			string hashName = suite.fI();
+			string hashName = suite.GetMacHash();
 			byte[] innerHash = ComputeHashBytes(hashName, input.ToArray());
-			byte[] outerInput = HostNameMatcher.Concat(secret, suite.fv(), innerHash);
+			byte[] outerInput = HostNameMatcher.Concat(secret, suite.GetPad2(), innerHash);
 			return (ComputeHashBytes(hashName, outerInput));
 		}
 
@@ -218,7 +218,7 @@ namespace CloudStorage {
 			text.Append("Cipher Suites:\r\n    ");
 			for (int index = 0; index < suites.Length; index++) {
 				if (index > 0) text.Append(";\r\n    ");
-				text.Append(CipherSuiteNames.K(suites[index]));
+				text.Append(CipherSuiteNames.GetNameOrCode(suites[index]));
 			}
 			return (text.GetText());
 		}

@@ -81,7 +81,7 @@ namespace CloudStorage {
 					// through the same shared awaiter, so the branch does not need to be known on
 					// resume.
 					if (state != 0 && state != 1 && state != 2) {
-						FlightType = Owner.bun.iir.J.M();
+						FlightType = Owner.bun.iir.J.GetKeyExchangeKind();
 						switch (FlightType) {
 						case 5:
 						case 6:
@@ -245,7 +245,7 @@ namespace CloudStorage {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0) {
 						this.HashContext = HandshakeHashContext.g();
-						this.HashContext.l(Owner.bun.iir.J.fx(), Owner.bvh, false);
+						this.HashContext.l(Owner.bun.iir.J.IsExport(), Owner.bvh, false);
 						// Each of prime, generator and public value is written with a two-byte
 						// length. The +6 in the capacity covers those three prefixes.
 						Prime = CryptoUtils.F(this.HashContext.p());
@@ -262,8 +262,8 @@ namespace CloudStorage {
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
 						// Suites for which fp holds send the parameters unsigned.
-						if (!Owner.bun.iir.J.fp()) {
-							UseMd5Sha1 = Owner.bun.iir.J.fO();
+						if (!Owner.bun.iir.J.IsAnonymous()) {
+							UseMd5Sha1 = Owner.bun.iir.J.UsesRsaAuthentication();
 							HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
 							// When ut holds, a signature-algorithm identifier goes before the
 							// signature. sha256 or sha384 replaces sha1 only for RSA-signed
@@ -372,7 +372,7 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						UseMd5Sha1 = Owner.bun.iir.J.fO();
+						UseMd5Sha1 = Owner.bun.iir.J.UsesRsaAuthentication();
 						HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
 						if (Owner.bun.IsTls12()) {
 							SigHashName = "sha1";
@@ -657,7 +657,7 @@ namespace CloudStorage {
 				try {
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					if (state != 0 && state != 1 && state != 2) {
-						KeyExchangeType = Owner.bun.c.J.M();
+						KeyExchangeType = Owner.bun.c.J.GetKeyExchangeKind();
 						int nextState;
 						if (KeyExchangeType == 1 || KeyExchangeType == 2) {
 							awaiter = Owner.CJ().GetAwaiter();
@@ -893,7 +893,7 @@ namespace CloudStorage {
 						Message.Write(ParamsBytes);
 						// Suites for which fp holds skip the signature. Otherwise MD5SHA1 is used
 						// unless ut holds.
-						if (!Owner.bun.iir.J.fp()) {
+						if (!Owner.bun.iir.J.IsAnonymous()) {
 							HashName = "MD5SHA1";
 							if (Owner.bun.IsTls12()) {
 								// Hash codes are 4 for sha256, 5 for sha384 and 2 for sha1.
@@ -912,7 +912,7 @@ namespace CloudStorage {
 
 								// The signature code is 3 for suite type 11 and 1 for all others.
 								// These two bytes go before the signature length.
-								if (Owner.bun.iir.J.M() == 11) SigAlg = 3; else SigAlg = 1;
+								if (Owner.bun.iir.J.GetKeyExchangeKind() == 11) SigAlg = 3; else SigAlg = 1;
 								Message.WriteUInt8(HashAlg);
 								Message.WriteUInt8(SigAlg);
 							}

@@ -16,11 +16,11 @@ namespace CloudStorage
             // Reads exponentLength - modulusLength bytes starting at modulusLength, the span
             // between the two positions taken before and after the key fields.
             byte[] exponentBytes = input.CopyRange(modulusLength, exponentLength - modulusLength);
-            string hashAlgorithm = bun.iir.J.fO() ? "MD5SHA1" : "SHA1";
+            string hashAlgorithm = bun.iir.J.UsesRsaAuthentication() ? "MD5SHA1" : "SHA1";
             if (bun.IsTls12())
             {
                 int hashCode = input.ReadInt16();
-                if (bun.iir.J.fO())
+                if (bun.iir.J.UsesRsaAuthentication())
                 {
                     hashAlgorithm = "SHA256";
                     if (bun.iio == 2)
@@ -125,7 +125,7 @@ namespace CloudStorage
             {
                 await IV("ClientKeyExchange");
             }
-            int messageType = bun.iir.J.M();
+            int messageType = bun.iir.J.GetKeyExchangeKind();
             // Suite types 1 and 2, types 11 to 15, and all other types each build the key exchange
             // body in their own way.
             if (messageType == 1 || messageType == 2)
@@ -174,11 +174,11 @@ namespace CloudStorage
             summary += protocolName;
             CipherSuiteNames cipher = bum.iir.J;
             // p() is multiplied by 8, so a 16 from p() is reported as 128.
-            summary = summary + " Cipher: " + cipher.v() + " Cipher strength: " + (cipher.p() * 8).ToString();
-            if (!cipher.fE())
+            summary = summary + " Cipher: " + cipher.GetCipherName() + " Cipher strength: " + (cipher.GetKeyLength() * 8).ToString();
+            if (!cipher.IsAead())
             {
-                summary = summary + " Hash: " + cipher.fI();
-                summary = summary + " Hash Strength: " + StringUtil2.ToHexBytes(cipher.T(), 4);
+                summary = summary + " Hash: " + cipher.GetMacHash();
+                summary = summary + " Hash Strength: " + StringUtil2.ToHexBytes(cipher.GetMacLength(), 4);
             }
             string keyExchangeName = "";
             if (bvp)
@@ -187,7 +187,7 @@ namespace CloudStorage
             }
             else
             {
-                keyExchangeName = cipher.n();
+                keyExchangeName = cipher.GetKeyExchangeName();
             }
             summary = summary + " Key exchange: " + keyExchangeName + " Key exchange strength: " + bum.GetKeyExchangeBits().ToString();
             if (bvp)
@@ -196,9 +196,9 @@ namespace CloudStorage
                 summary = summary + " Remote Signature scheme: " + (bum.PeerSignatureScheme == 0 ? "None" : HostNameMatcher.SchemeName(bum.PeerSignatureScheme));
             }
             CollectionUtil.Store(bvy, "SSLNegotiatedVersion", protocolName);
-            CollectionUtil.Store(bvy, "SSLNegotiatedCipher", cipher.v());
-            CollectionUtil.Store(bvy, "SSLNegotiatedCipherSuite", cipher.fs());
-            CollectionUtil.Store(bvy, "SSLNegotiatedKeySize", (cipher.p() * 8).ToString());
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipher", cipher.GetCipherName());
+            CollectionUtil.Store(bvy, "SSLNegotiatedCipherSuite", cipher.GetSuiteName());
+            CollectionUtil.Store(bvy, "SSLNegotiatedKeySize", (cipher.GetKeyLength() * 8).ToString());
             CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchange", keyExchangeName);
             CollectionUtil.Store(bvy, "SSLNegotiatedKeyExchangeSize", bum.GetKeyExchangeBits().ToString());
             ReportSslStatus(summary);
@@ -242,7 +242,7 @@ namespace CloudStorage
             bun.OfferedVersion = CO();
             writer.WriteInt16(bun.OfferedVersion);
             ReportSslStatus(Cf());
-            int[] cipherSuites = CipherSuiteNames.C(buz, bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
+            int[] cipherSuites = CipherSuiteNames.GetOfferedSuites(buz, bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
             byte[] random = bun.SessionId;
             if (random == null)
             {
@@ -299,7 +299,7 @@ namespace CloudStorage
                 bun.Version = bun.OfferedVersion;
             }
             // Under TLS 1.3, the suite list is built for 772 whatever version is offered.
-            N = CipherSuiteNames.C(buz, U() ? 772 : bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
+            N = CipherSuiteNames.GetOfferedSuites(buz, U() ? 772 : bun.OfferedVersion, bvg, buw, CharsetHolder.awi);
             ReportSslStatus(Cf());
             ReportSslStatus(In(N));
             ByteReader writer = ph();
@@ -328,7 +328,7 @@ namespace CloudStorage
             writer.Write(parameters.ServerRandom);
             writer.WriteUInt8(parameters.SessionId.Length);
             writer.Write(parameters.SessionId);
-            int cipherCode = parameters.iir.J.fW();
+            int cipherCode = parameters.iir.J.GetCode();
             writer.WriteUInt16(cipherCode);
             ByteReader extensions = new ByteReader();
             if (bvp)
@@ -354,7 +354,7 @@ namespace CloudStorage
             else
             {
                 writer.WriteUInt8(parameters.iir.g());
-                if (CipherSuiteNames.e(cipherCode))
+                if (CipherSuiteNames.IsEllipticCurveCode(cipherCode))
                 {
                     ByteReader groupWriter = new ByteReader();
                     for (int groupIndex = 0; groupIndex < buj.Length; groupIndex++)

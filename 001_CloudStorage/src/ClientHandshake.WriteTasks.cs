@@ -541,7 +541,7 @@ namespace CloudStorage
               this.ContentType = (byte) 23;
             this.Length = this.Input.ReadInt16();
             this.PlaintextBuffer = new ByteReader();
-            this.BlockSize = this.Owner.bum.c.J.x();
+            this.BlockSize = this.Owner.bum.c.J.GetIvLength();
             this.Payload = this.Input.ReadBytes(this.Length);
             if (this.Owner.bvp)
             {
@@ -558,7 +558,7 @@ namespace CloudStorage
               this.PaddedPayload = (byte[]) null;
             }
             this.OutputRecord = this.Owner.f(this.ContentType, this.ProtocolVersion);
-            if (this.Owner.bum.c.J.fE())
+            if (this.Owner.bum.c.J.IsAead())
             {
               this.NonceBuffer = new ByteReader();
               this.AdditionalDataBuffer = new ByteReader();
@@ -572,7 +572,7 @@ namespace CloudStorage
                 this.NonceBuffer.Write(this.Owner.L(this.Iv, this.AeadSequence));
                 this.AdditionalDataBuffer.WriteByte(this.ContentType);
                 this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
-                this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.c.J.D());
+                this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.c.J.GetTagLength());
                 this.Iv = (byte[]) null;
               }
               else
@@ -586,14 +586,14 @@ namespace CloudStorage
               }
               // The nonce and additional data must be set on the cipher before I() encrypts, since
               // that call uses them.
-              this.Owner.bum.c.J.W(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), (byte[]) null);
+              this.Owner.bum.c.J.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), (byte[]) null);
               if (this.Owner.bvj)
               {
                 this.Owner.cQ("AEAD encrypt Nonce", this.NonceBuffer.ToArray());
                 this.Owner.cQ("AEAD encrypt additional_data", this.AdditionalDataBuffer.ToArray());
-                this.Owner.cQ("AEAD encrypt Key", this.Owner.bum.c.J.q());
+                this.Owner.cQ("AEAD encrypt Key", this.Owner.bum.c.J.GetCipherKey());
               }
-              this.EncryptedPayload = this.Owner.bum.c.J.I(this.Payload);
+              this.EncryptedPayload = this.Owner.bum.c.J.Encrypt(this.Payload);
               this.Owner.cQ("AEAD encrypted data+tag", this.EncryptedPayload);
               if (this.Owner.bvp)
               {
@@ -627,7 +627,7 @@ namespace CloudStorage
               // For a non-stream cipher when the session flag uc() is set, a random block of
               // BlockSize bytes is written ahead of the payload; it must come before the payload
               // so it is encrypted as the first block.
-              if (!this.Owner.bum.c.J.ff() && this.Owner.bum.HasExplicitIv())
+              if (!this.Owner.bum.c.J.IsStreamCipher() && this.Owner.bum.HasExplicitIv())
               {
                 this.Padding = HashFactory.mm(this.BlockSize);
                 this.PlaintextBuffer.Write(this.Padding);
@@ -641,7 +641,7 @@ namespace CloudStorage
               this.Owner.H(this.Payload, this.PlaintextBuffer, this.MacSequence, this.ContentType);
               // Stream ciphers (ff() true) take no padding; only block ciphers reach the padding
               // step.
-              if (!this.Owner.bum.c.J.ff())
+              if (!this.Owner.bum.c.J.IsStreamCipher())
               {
                 this.Remainder = this.PlaintextBuffer.GetLength();
                 // Block padding: pad so that total plus one length byte is a multiple of the block
@@ -665,7 +665,7 @@ namespace CloudStorage
               }
               this.PlainBlock = this.PlaintextBuffer.ToArray();
               this.Owner.cQ("Plain", this.PlainBlock);
-              this.EncryptedBlock = this.Owner.bum.c.J.I(this.PlainBlock);
+              this.EncryptedBlock = this.Owner.bum.c.J.Encrypt(this.PlainBlock);
               this.Owner.cQ("Encrypted", this.EncryptedBlock);
               this.OutputRecord.WriteUInt16(this.EncryptedBlock.Length);
               this.OutputRecord.Write(this.EncryptedBlock);

@@ -734,29 +734,29 @@ namespace CloudStorage
 			// The three secrets must be derived before the keys and IVs below, because those are
 			// expanded from clientTrafficSecret and serverTrafficSecret. Key lengths come from
 			// hi.p() and IV lengths from hi.x().
-			clientTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
+			clientTrafficSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			// Secrets go to the key log only when a log path has been set; an empty path turns
 			// logging off.
 			if (KeyLogFile.Length > 0)
 				AppendToLog("CLIENT_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, clientTrafficSecret);
 			LogHexDump("context.Tls13_ClientTrafficSecret", clientTrafficSecret);
 			
-			serverTrafficSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
+			serverTrafficSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ServerApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
 				AppendToLog("SERVER_TRAFFIC_SECRET_0", PreviousContext.ClientRandom, serverTrafficSecret);
 			LogHexDump("context.Tls13_ServerTrafficSecret", serverTrafficSecret);
 			
-			PreviousContext.ExporterSecret = CipherSuiteNames.e(hi.fj(), PreviousContext.MasterSecret, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ExporterSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ExporterMasterLabel, h4, HostNameMatcher.LabelPrefixKind);
 			if (KeyLogFile.Length > 0)
 				AppendToLog("EXPORTER_SECRET", PreviousContext.ClientRandom, PreviousContext.ExporterSecret);
 			LogHexDump("context.Tls13_ExportSecret", PreviousContext.ExporterSecret);
-			PreviousContext.ClientTrafficKey = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ClientTrafficKey = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), clientTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficKey", PreviousContext.ClientTrafficKey);
-			PreviousContext.ClientTrafficIv = CipherSuiteNames.J(hi.fj(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ClientTrafficIv = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), clientTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.GetIvLength(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ClientTrafficIV", PreviousContext.ClientTrafficIv);
-			PreviousContext.ServerTrafficKey = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.p(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ServerTrafficKey = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), serverTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, hi.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficKey", PreviousContext.ServerTrafficKey);
-			PreviousContext.ServerTrafficIv = CipherSuiteNames.J(hi.fj(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.x(), HostNameMatcher.LabelPrefixKind);
+			PreviousContext.ServerTrafficIv = CipherSuiteNames.HkdfExpandLabel(hi.GetHkdfHash(), serverTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, hi.GetIvLength(), HostNameMatcher.LabelPrefixKind);
 			LogHexDump("context.Tls13_ServerTrafficIV", PreviousContext.ServerTrafficIv);
 		}
 		

@@ -258,9 +258,9 @@ namespace CloudStorage {
 		private readonly System.Security.Cryptography.ICryptoTransform headerCipher;
 
 		public PacketKeys(string hash, byte[] secret, int keyLength) {
-			aead = new GcmCipher(CipherSuiteNames.J(hash, secret, Encoding.ASCII.GetBytes("quic key"), CharsetHolder.Empty, keyLength, 0));
-			iv = CipherSuiteNames.J(hash, secret, Encoding.ASCII.GetBytes("quic iv"), CharsetHolder.Empty, 12, 0);
-			byte[] hp = CipherSuiteNames.J(hash, secret, Encoding.ASCII.GetBytes("quic hp"), CharsetHolder.Empty, keyLength, 0);
+			aead = new GcmCipher(CipherSuiteNames.HkdfExpandLabel(hash, secret, Encoding.ASCII.GetBytes("quic key"), CharsetHolder.Empty, keyLength, 0));
+			iv = CipherSuiteNames.HkdfExpandLabel(hash, secret, Encoding.ASCII.GetBytes("quic iv"), CharsetHolder.Empty, 12, 0);
+			byte[] hp = CipherSuiteNames.HkdfExpandLabel(hash, secret, Encoding.ASCII.GetBytes("quic hp"), CharsetHolder.Empty, keyLength, 0);
 			var aes = System.Security.Cryptography.Aes.Create();
 			aes.Mode = System.Security.Cryptography.CipherMode.ECB;
 			aes.Padding = System.Security.Cryptography.PaddingMode.None;

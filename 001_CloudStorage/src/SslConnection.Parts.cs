@@ -52,7 +52,7 @@ namespace CloudStorage {
 
 	/// <summary>The sync family's names for the cipher suite table and the host-name checks.</summary>
 	internal static class CipherSuiteNames2 {
-		public static string H(int code) { return CipherSuiteNames.K(code); }
+		public static string H(int code) { return CipherSuiteNames.GetNameOrCode(code); }
 	}
 	internal static class NameMatcher {
 		public static bool M(string subject, string host) { return HostNameMatcher.MatchesName(subject, host); }

@@ -18,10 +18,10 @@ namespace CloudStorage {
 		/// <summary>Takes the suite of a code (a fresh, unkeyed cipher).</summary>
 		public void v(int code) {
 			J = CipherSuiteNames.ForCode(code, encrypting);
-			if (J == null) throw new ApiException(276, "Unsupported cipher suite: " + CipherSuiteNames.K(code));
+			if (J == null) throw new ApiException(276, "Unsupported cipher suite: " + CipherSuiteNames.GetNameOrCode(code));
 			active = false;
 		}
-		public void H(CipherSuiteNames suite) { v(suite.fW()); }
+		public void H(CipherSuiteNames suite) { v(suite.GetCode()); }
 		/// <summary>Sets the compression method.</summary>
 		public void S(int method) { compression = method; }
 		/// <summary>The sequence number of the next record.</summary>
@@ -41,7 +41,7 @@ namespace CloudStorage {
 		public bool Active() { return active && J != null; }
 		public ConnectionContext2 Copy() {
 			var c = new ConnectionContext2(encrypting) { Key = Key, Iv = Iv, MacKey = MacKey, StaticIv = StaticIv, compression = compression, protection = protection };
-			if (J != null) c.v(J.fW());
+			if (J != null) c.v(J.GetCode());
 			return c;
 		}
 	}
@@ -120,7 +120,7 @@ namespace CloudStorage {
 		public bool uz() { return c.Active(); }
 		public bool Vk() { return iir.Active(); }
 		/// <summary>True when an RSA export key exchange needs a temporary key.</summary>
-		public bool Vd() { return iir.J != null && iir.J.fx(); }
+		public bool Vd() { return iir.J != null && iir.J.IsExport(); }
 
 		/// <summary>Copies another context's state into this one.</summary>
 		public void CopyFrom(TlsContext other) {
@@ -132,7 +132,7 @@ namespace CloudStorage {
 		/// <summary>Settles what follows from the suite: the PRF hash selector.</summary>
 		public void Vy() {
 			CipherSuiteNames suite = iir.J ?? c.J;
-			iio = suite == null ? 0 : suite.fk() == "SHA384" ? 2 : suite.fk() == "SHA256" ? 1 : 0;
+			iio = suite == null ? 0 : suite.GetPrfHash() == "SHA384" ? 2 : suite.GetPrfHash() == "SHA256" ? 1 : 0;
 		}
 
 		// ---- keys by side ----
@@ -148,13 +148,13 @@ namespace CloudStorage {
 		/// <summary>The suite keyed for one side's finished key (TLS 1.3 Finished).</summary>
 		public CipherSuiteNames GetFinishedSuite(bool ours) {
 			ConnectionContext2 side = ours ? c : iir;
-			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.fW(), false);
+			CipherSuiteNames s = CipherSuiteNames.ForCode(side.J.GetCode(), false);
 			s.Init(Constants.NoBytes, Constants.NoBytes, side.MacKey, Constants.NoBytes);
 			return s;
 		}
 
 		// ---- PRF and hashes ----
-		private string PrfHash() { CipherSuiteNames s = iir.J ?? c.J; return s == null ? "" : s.fk(); }
+		private string PrfHash() { CipherSuiteNames s = iir.J ?? c.J; return s == null ? "" : s.GetPrfHash(); }
 		/// <summary>The PRF over secret and a seed that holds the label.</summary>
 		public byte[] ComputePrfFromSeed(byte[] secret, byte[] seed, int length) { return Prf(secret, seed, length, PrfHash()); }
 		/// <summary>PRF(secret, label, seed) of length bytes.</summary>
@@ -197,7 +197,7 @@ namespace CloudStorage {
 		/// <summary>The transcript hash: the suite's hash (TLS 1.2, 1.3), else MD5 and SHA-1 side by side.</summary>
 		public byte[] HashTranscript(byte[] messages) {
 			CipherSuiteNames s = iir.J ?? c.J;
-			if (s != null && (IsTls13() || IsTls12()) && s.fj().Length > 0) return HashFactory.I(IsTls13() ? s.fj() : (s.fk().Length > 0 ? s.fk() : "SHA256")).ComputeHash(messages);
+			if (s != null && (IsTls13() || IsTls12()) && s.GetHkdfHash().Length > 0) return HashFactory.I(IsTls13() ? s.GetHkdfHash() : (s.GetPrfHash().Length > 0 ? s.GetPrfHash() : "SHA256")).ComputeHash(messages);
 			return HashFactory.I("MD5SHA1").ComputeHash(messages);
 		}
 		/// <summary>The TLS 1.3 CertificateVerify content over the transcript: ours (signing) or the peer's.</summary>
@@ -285,7 +285,7 @@ namespace CloudStorage {
 		}
 		/// <summary>The session of this context, to resume.</summary>
 		public SessionState ToSession() {
-			return new SessionTicket { Id = SessionId, MasterSecret = MasterSecret, Version = Version, Suite = iir.J == null ? 0 : iir.J.fW() };
+			return new SessionTicket { Id = SessionId, MasterSecret = MasterSecret, Version = Version, Suite = iir.J == null ? 0 : iir.J.GetCode() };
 		}
 	}
 }

@@ -75,7 +75,7 @@ namespace CloudStorage {
 		public void SetInitialKeys(byte[] destinationId) {
 			if (initialDestination != null && ByteBuffer3.BytesEqual(initialDestination, destinationId)) return;
 			initialDestination = destinationId;
-			byte[] initialSecret = CipherSuiteNames.l(Hash, InitialSalt, destinationId);
+			byte[] initialSecret = CipherSuiteNames.HkdfExtract(Hash, InitialSalt, destinationId);
 			writeKeys[0] = new PacketKeys(Hash, ExpandLabel(initialSecret, "client in", 32), KeyLength);
 			readKeys[0] = new PacketKeys(Hash, ExpandLabel(initialSecret, "server in", 32), KeyLength);
 		}
@@ -220,14 +220,14 @@ namespace CloudStorage {
 			}
 			if (serverShare == null) throw new ApiException(1999, "The ServerHello has no key share.");
 			byte[] shared = X25519.Multiply(privateKey, serverShare);
-			byte[] early = CipherSuiteNames.l(Hash, null, new byte[32]);
-			handshakeSecret = CipherSuiteNames.l(Hash, DeriveSecret(early, "derived", CharsetHolder.Empty), shared);
+			byte[] early = CipherSuiteNames.HkdfExtract(Hash, null, new byte[32]);
+			handshakeSecret = CipherSuiteNames.HkdfExtract(Hash, DeriveSecret(early, "derived", CharsetHolder.Empty), shared);
 		}
 
 		private void DeriveHandshakeKeys() {
 			byte[] hash = TranscriptHash();
-			clientHandshakeSecret = CipherSuiteNames.e(Hash, handshakeSecret, Encoding.ASCII.GetBytes("c hs traffic"), hash, 0);
-			serverHandshakeSecret = CipherSuiteNames.e(Hash, handshakeSecret, Encoding.ASCII.GetBytes("s hs traffic"), hash, 0);
+			clientHandshakeSecret = CipherSuiteNames.DeriveSecret(Hash, handshakeSecret, Encoding.ASCII.GetBytes("c hs traffic"), hash, 0);
+			serverHandshakeSecret = CipherSuiteNames.DeriveSecret(Hash, handshakeSecret, Encoding.ASCII.GetBytes("s hs traffic"), hash, 0);
 			writeKeys[1] = new PacketKeys(Hash, clientHandshakeSecret, KeyLength);
 			readKeys[1] = new PacketKeys(Hash, serverHandshakeSecret, KeyLength);
 		}
@@ -248,9 +248,9 @@ namespace CloudStorage {
 			if (!ByteBuffer3.BytesEqual(expected, body.ReadRest())) throw new ApiException(1999, "The server's TLS Finished does not verify.");
 			transcript.Write(message, 0, message.Length);
 			byte[] hash = TranscriptHash();
-			byte[] master = CipherSuiteNames.l(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);
-			byte[] clientApp = CipherSuiteNames.e(Hash, master, Encoding.ASCII.GetBytes("c ap traffic"), hash, 0);
-			byte[] serverApp = CipherSuiteNames.e(Hash, master, Encoding.ASCII.GetBytes("s ap traffic"), hash, 0);
+			byte[] master = CipherSuiteNames.HkdfExtract(Hash, DeriveSecret(handshakeSecret, "derived", CharsetHolder.Empty), new byte[32]);
+			byte[] clientApp = CipherSuiteNames.DeriveSecret(Hash, master, Encoding.ASCII.GetBytes("c ap traffic"), hash, 0);
+			byte[] serverApp = CipherSuiteNames.DeriveSecret(Hash, master, Encoding.ASCII.GetBytes("s ap traffic"), hash, 0);
 			byte[] verify = HashFactory.HMAC(Hash, ExpandLabel(clientHandshakeSecret, "finished", 32), hash);
 			byte[] clientFinished = Message(20, verify);
 			transcript.Write(clientFinished, 0, clientFinished.Length);
@@ -327,10 +327,10 @@ namespace CloudStorage {
 		// ---- helpers ----
 		private byte[] TranscriptHash() { return HashFactory.I(Hash).ComputeHash(transcript.ToArray()); }
 		private static byte[] ExpandLabel(byte[] secret, string label, int length) {
-			return CipherSuiteNames.J(Hash, secret, Encoding.ASCII.GetBytes(label), CharsetHolder.Empty, length, 0);
+			return CipherSuiteNames.HkdfExpandLabel(Hash, secret, Encoding.ASCII.GetBytes(label), CharsetHolder.Empty, length, 0);
 		}
 		private static byte[] DeriveSecret(byte[] secret, string label, byte[] messages) {
-			return CipherSuiteNames.e(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.I(Hash).ComputeHash(messages), 0);
+			return CipherSuiteNames.DeriveSecret(Hash, secret, Encoding.ASCII.GetBytes(label), HashFactory.I(Hash).ComputeHash(messages), 0);
 		}
 		private static byte[] U16(int value) { return new byte[] { (byte)(value >> 8), (byte)value }; }
 		private static byte[] Message(int type, byte[] body) {

@@ -65,7 +65,7 @@ namespace CloudStorage.Tests {
       byte[] sent = output.ToArray();
       Assert.Equal(1200, sent.Length);
 
-      byte[] clientSecret = CipherSuiteNames.J("SHA256", CipherSuiteNames.l("SHA256", StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
+      byte[] clientSecret = CipherSuiteNames.HkdfExpandLabel("SHA256", CipherSuiteNames.HkdfExtract("SHA256", StringUtil2.FromHex("38762cf7f55934b34d179ae6a4c80cadccbb7f0a"), Dcid),
         System.Text.Encoding.ASCII.GetBytes("client in"), new byte[0], 32, 0);
       Assert.Equal("c00cf151ca5be075ed0ebfb5c80323c42d6b7db67881289af4008f1f6c357aea", PacketHeaderFactory.ToHex(clientSecret));
       PacketKeys keys = new PacketKeys("SHA256", clientSecret, 16);
