@@ -62,14 +62,14 @@ namespace CloudStorage {
    await dud.Lq();
    await ((ClientBase)this).WriteJsonStringAsync("accountId",cwb.e());
    await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
-   await f("bucketType",bucketType,2);
+   await WriteJsonPropertyAsync("bucketType",bucketType,2);
    if (includeBucketInfo) {
     await g("bucketInfo",true);
    }
    // ifRevisionIs is sent only when a revision is set, so the update applies only to that bucket
    // revision.
    if(cwr.Length()>0) {
-    await ((ClientBase)this).m("ifRevisionIs",cwr.ToLong());
+    await ((ClientBase)this).WriteJsonValueAsync("ifRevisionIs",cwr.ToLong());
    }
    await dud.LE();
    await T(request.GetText(),2,dud.r());

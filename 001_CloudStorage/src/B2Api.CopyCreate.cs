@@ -15,9 +15,9 @@ namespace CloudStorage {
             K();
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
-            await f("destinationBucketId", destinationBucketId, 2);
+            await WriteJsonPropertyAsync("destinationBucketId", destinationBucketId, 2);
             await WriteJsonStringAsync("fileName", fileName);
-            await f("range", icg.GetText(), 2);
+            await WriteJsonPropertyAsync("range", icg.GetText(), 2);
             // Metadata is replaced only when this flag is set and at least one of these three
             // sources holds something; otherwise the copy keeps the source file's metadata.
             if (cwx && (cwl.Length() > 0 || s.Length() > 0 || cwf.Count > 0)) {
@@ -47,8 +47,8 @@ namespace CloudStorage {
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
             await WriteJsonStringAsync("largeFileId", multipartFileId);
-            await f("partNumber", partNumber);
-            await f("range", icg.GetText(), 2);
+            await WriteJsonPropertyAsync("partNumber", partNumber);
+            await WriteJsonPropertyAsync("range", icg.GetText(), 2);
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
         }
@@ -70,9 +70,9 @@ namespace CloudStorage {
             await H("capabilities", capabilityList, 2);
             await WriteJsonStringAsync("keyName", keyName);
             // Zero or a negative duration leaves the field out of the request entirely.
-            if (validDurationInSeconds > 0) await m("validDurationInSeconds", validDurationInSeconds);
-            await f("bucketId", bucketId, 2);
-            await f("namePrefix", allowedPrefix, 2);
+            if (validDurationInSeconds > 0) await WriteJsonValueAsync("validDurationInSeconds", validDurationInSeconds);
+            await WriteJsonPropertyAsync("bucketId", bucketId, 2);
+            await WriteJsonPropertyAsync("namePrefix", allowedPrefix, 2);
             await dud.LE();
             await T(request.GetText(), 2, dud.r());
             // The result is the key id, a newline, then the key itself, for example "id\nsecret";

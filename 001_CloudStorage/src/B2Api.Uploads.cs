@@ -49,7 +49,7 @@ namespace CloudStorage
                 ParseHeaders();
                 SerializeHeaders();
                 LW(response.GetText());
-                x(data, 0, length);
+                SetBodyBytes(data, 0, length);
                 await SendWithRetryAsync(partIndex, isFinal);
             }
             finally
@@ -66,7 +66,7 @@ namespace CloudStorage
         private async Task ProcessErrorResponseAsync(TextBuffer2 response)
         {
             TextBuffer2 log = new TextBuffer2();
-            r();
+            ClearResponse();
             try
             {
                 JsonDocument.Load(response.GetText());

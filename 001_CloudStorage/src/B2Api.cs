@@ -764,13 +764,13 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 			// true.
 			if (entries != null) {
 				FileInfoEntry2 entry = new FileInfoEntry2();
-				entry.J(this.q());
+				entry.J(this.GetSelectedName());
 				entry.p(this.GetResponseText());
 				entries.Add(entry);
 			}
 			if (shouldFire) {
 				// The event gets the same two values as the collected entry for this index.
-				FireMetadataList(eventTarget,eventContext,this.q(),this.GetResponseText());
+				FireMetadataList(eventTarget,eventContext,this.GetSelectedName(),this.GetResponseText());
 			}
 		}
 	}

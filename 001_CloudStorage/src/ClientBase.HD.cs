@@ -9,7 +9,7 @@ namespace CloudStorage {
 		/// <summary>Selects the index-th child (1-based) of a path.</summary>
 		protected internal new void X(string path, int index) { ResponseJson.SelectXPath(path + "/[" + index.ToString(CultureInfo.InvariantCulture) + "]"); }
 		/// <summary>Selects a path under the index-th child (1-based) of a path.</summary>
-		protected internal void q(string path, int index, string suffix) {
+		protected internal void SelectUnderChild(string path, int index, string suffix) {
 			ResponseJson.SelectXPath(path + "/[" + index.ToString(CultureInfo.InvariantCulture) + "]" + suffix);
 		}
 	}

@@ -22,26 +22,26 @@ namespace CloudStorage {
 		/// <summary>TrySelectAsync() of a path under a prefix (an element such as "/json/value/[2]").</summary>
 		public Task<bool> TrySelectAsync(string prefix, string path) { return TrySelectAsync(prefix + path); }
 		/// <summary>Reads the value at path into target; false (target untouched) when absent.</summary>
-		public async Task<bool> c(string path, TextBuffer2 target) {
+		public async Task<bool> TryReadValueAsync(string path, TextBuffer2 target) {
 			if (!await TrySelectAsync(path)) return false;
 			target.Set(GetResponseText());
 			return true;
 		}
 		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>
-		public int l(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
+		public int CompareStart(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
 		/// <summary>The selected JSON value as a number.</summary>
 		public int GetResponseInt() { return (int)GetResponseLong(); }
 		/// <summary>Drops the parsed response.</summary>
-		public void r() { ResponseJson.Reset(); }
+		public void ClearResponse() { ResponseJson.Reset(); }
 		/// <summary>The selected JSON value is null.</summary>
-		public bool pJ() { return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5; }
+		public bool IsSelectedNull() { return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5; }
 		/// <summary>The selected JSON value is true.</summary>
 		public new bool v() { return S(); }
 
 		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
 		public void ce(string value) { ((HttpRequestSender)this).GB(value); }
 		/// <summary>The request body: count bytes of data from offset.</summary>
-		public void x(byte[] data, int offset, int count) {
+		public void SetBodyBytes(byte[] data, int offset, int count) {
 			byte[] body = new byte[count];
 			Buffer.BlockCopy(data, offset, body, 0, count);
 			LF(body);

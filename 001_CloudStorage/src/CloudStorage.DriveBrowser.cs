@@ -696,7 +696,7 @@ namespace CloudStorage
 										}
 									}
 									awaiter.GetResult();
-									awaiter2 = this.owner.c("/json/percentageComplete", this.owner.copyPercentDone).GetAwaiter();
+									awaiter2 = this.owner.TryReadValueAsync("/json/percentageComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 1);
@@ -713,7 +713,7 @@ namespace CloudStorage
 								this.needsPercentFallback = (this.notComplete = !this.percentageCompleteReached);
 								if (this.needsPercentFallback)
 								{
-									awaiter2 = this.owner.c("/json/percentComplete", this.owner.copyPercentDone).GetAwaiter();
+									awaiter2 = this.owner.TryReadValueAsync("/json/percentComplete", this.owner.copyPercentDone).GetAwaiter();
 									if (!awaiter2.IsCompleted)
 									{
 										this.State = (num = 2);
@@ -738,7 +738,7 @@ namespace CloudStorage
 							{
 								this.owner.copyPercentDone.Set("0.0");
 							}
-							awaiter2 = this.owner.c("/json/status", this.owner.copyStatus).GetAwaiter();
+							awaiter2 = this.owner.TryReadValueAsync("/json/status", this.owner.copyStatus).GetAwaiter();
 							if (!awaiter2.IsCompleted)
 							{
 								this.State = (num = 3);
@@ -755,7 +755,7 @@ namespace CloudStorage
 						{
 							this.owner.copyStatus.Clear();
 						}
-						awaiter2 = this.owner.c("/json/resourceId", this.owner.copiedResourceId).GetAwaiter();
+						awaiter2 = this.owner.TryReadValueAsync("/json/resourceId", this.owner.copiedResourceId).GetAwaiter();
 						if (!awaiter2.IsCompleted)
 						{
 							this.State = (num = 4);

@@ -124,13 +124,13 @@ namespace CloudStorage {
 		public new int C() { return ResponseJson.GetChildCount(); }
 		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
-		public Task f(string name, string value, int type) {
+		public Task WriteJsonPropertyAsync(string name, string value, int type) {
 			if (type == 1) RequestJson.Raw(name, value);
 			else if (type != 2 || !string.IsNullOrEmpty(value)) RequestJson.String(name, value);
 			return Task.FromResult(0);
 		}
 		/// <summary>Writes a JSON number property.</summary>
-		public Task f(string name, long value) {
+		public Task WriteJsonPropertyAsync(string name, long value) {
 			RequestJson.Number(name, value);
 			return Task.FromResult(0);
 		}
@@ -154,13 +154,13 @@ namespace CloudStorage {
 		public new void LW(string value) { base.LW(value); }
 		public new void LX(string value) { base.LX(value); }
 		/// <summary>Writes a JSON property whose value is a number or a boolean.</summary>
-		public Task m(string name, object value) {
+		public Task WriteJsonValueAsync(string name, object value) {
 			if (value is bool) RequestJson.Boolean(name, (bool)value);
 			else RequestJson.Raw(name, Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture));
 			return Task.FromResult(0);
 		}
 		/// <summary>Writes a JSON bool property.</summary>
-		public Task R(string name, bool value) {
+		public Task WriteJsonBooleanAsync(string name, bool value) {
 			RequestJson.Boolean(name, value);
 			return Task.FromResult(0);
 		}

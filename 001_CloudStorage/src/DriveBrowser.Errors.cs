@@ -13,7 +13,7 @@ namespace CloudStorage
     private async Task ThrowServerErrorAsync(TextBuffer2 response)
     {
       TextBuffer2 message = new TextBuffer2();
-      this.r();
+      this.ClearResponse();
       try
       {
         this.JsonDocument.Load(response.GetText());

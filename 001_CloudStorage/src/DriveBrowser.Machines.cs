@@ -329,8 +329,8 @@ namespace CloudStorage {
 					{
 						await Owner.JsonBody.WriteNameAsync("fileSystemInfo");
 						await Owner.JsonBody.BeginObjectAsync();
-						await ((ClientBase)Owner).f("createdDateTime", Owner.fileSystemCreated.GetText(), 2);
-						await ((ClientBase)Owner).f("lastModifiedDateTime", Owner.fileSystemModified.GetText(), 2);
+						await ((ClientBase)Owner).WriteJsonPropertyAsync("createdDateTime", Owner.fileSystemCreated.GetText(), 2);
+						await ((ClientBase)Owner).WriteJsonPropertyAsync("lastModifiedDateTime", Owner.fileSystemModified.GetText(), 2);
 						await Owner.JsonBody.EndObjectAsync();
 					}
 				}
@@ -349,12 +349,12 @@ namespace CloudStorage {
 				}
 				// A session counts as valid only when both expirationDateTime and uploadUrl are
 				// present; if either is missing, an ApiException with code 600 is raised.
-				hasExpiration = await Owner.c("/json/expirationDateTime", Owner.expiration);
+				hasExpiration = await Owner.TryReadValueAsync("/json/expirationDateTime", Owner.expiration);
 				isNotExpired = !hasExpiration;
 				hasNoUploadUrl = isNotExpired;
 				if (!hasNoUploadUrl)
 				{
-					hasUploadUrl = await Owner.c("/json/uploadUrl", Owner.uploadSessionUrl);
+					hasUploadUrl = await Owner.TryReadValueAsync("/json/uploadUrl", Owner.uploadSessionUrl);
 					hasNoUploadUrl = !hasUploadUrl;
 				}
 				if (hasNoUploadUrl)

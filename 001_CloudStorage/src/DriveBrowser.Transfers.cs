@@ -104,7 +104,7 @@ namespace CloudStorage {
 
             await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);
             await JsonBody.WritePropertyAsync("name", Item.Name(), 2);
-            await ((ClientBase)this).f("description", Item.Description(), 2);
+            await ((ClientBase)this).WriteJsonPropertyAsync("description", Item.Description(), 2);
             pathBuffer.Set(Item.ParentId());
             await ResolveRootIdAsync(pathBuffer);
             // A resolved parent id takes precedence; otherwise a non-empty folder path becomes a
@@ -131,8 +131,8 @@ namespace CloudStorage {
                 await JsonBody.WriteNameAsync("fileSystemInfo");
                 await JsonBody.BeginObjectAsync();
 
-                await ((ClientBase)this).f("createdDateTime", fileSystemCreated.GetText(), 2);
-                await ((ClientBase)this).f("lastModifiedDateTime", fileSystemModified.GetText(), 2);
+                await ((ClientBase)this).WriteJsonPropertyAsync("createdDateTime", fileSystemCreated.GetText(), 2);
+                await ((ClientBase)this).WriteJsonPropertyAsync("lastModifiedDateTime", fileSystemModified.GetText(), 2);
                 await JsonBody.EndObjectAsync();
 
             }
@@ -203,7 +203,7 @@ namespace CloudStorage {
                 }
                 i(Path, headerBuffer);
                 LW(headerBuffer.GetText());
-                x(Data, 0, Length);
+                SetBodyBytes(Data, 0, Length);
                 await SendWithRetryAsync(Attempts, UseFallback);
             }
             finally {

@@ -48,7 +48,7 @@ namespace CloudStorage {
 				c.RequireResourceId(S, "Must specify a resource Id when calling this method.", true);
 				c.K();
 				c.RequestJson.StartObject(null);
-				await c.f("name", o, 2);
+				await c.WriteJsonPropertyAsync("name", o, 2);
 				if (c.GetLength(b) > 0) {
 					c.RequestJson.StartArray("parents");
 					c.RequestJson.String(null, b);
@@ -1264,8 +1264,8 @@ namespace CloudStorage {
 						c.RequestJson.StartObject(null);
 						await c.WriteJsonStringAsync("role", role.GetText());
 						await c.WriteJsonStringAsync("type", type.GetText());
-						if (type.EqualsIgnoreCase("domain")) await c.f("domain", Source.GetCaption(), 2);
-						else await c.f("emailAddress", Source.GetFooter(), 2);
+						if (type.EqualsIgnoreCase("domain")) await c.WriteJsonPropertyAsync("domain", Source.GetCaption(), 2);
+						else await c.WriteJsonPropertyAsync("emailAddress", Source.GetFooter(), 2);
 						c.RequestJson.EndObject();
 						await c.SendCommandAsync(path, 2, c.RequestJson.GetOutput());
 						break;
@@ -1325,9 +1325,9 @@ namespace CloudStorage {
 				DriveClient c = Client;
 				c.ResetJsonWriter();
 				c.RequestJson.StartObject(null);
-				await c.f("name", MimeType, 2);
-				await c.f("mimeType", c.GetLength(File.MimeType()) > 0 ? File.MimeType() : c.mimeType.GetText(), 2);
-				await c.f("description", File.GetMethod(), 2);
+				await c.WriteJsonPropertyAsync("name", MimeType, 2);
+				await c.WriteJsonPropertyAsync("mimeType", c.GetLength(File.MimeType()) > 0 ? File.MimeType() : c.mimeType.GetText(), 2);
+				await c.WriteJsonPropertyAsync("description", File.GetMethod(), 2);
 				if (!Trashed && c.GetLength(FileName) > 0) {
 					StringList2 parents = new StringList2();
 					c.AddFieldsQuery(FileName, ",", parents);

@@ -91,8 +91,8 @@ namespace CloudStorage {
 		/// <summary>The name the upload's chunks are reported under (the file's title).</summary>
 		private string GetResourceName() { return resourceName.GetText(); }
 		private void SetResourceName(string value) { resourceName.Set(value); }
-		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
-		private void ResetParser() { r(); }
+		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
+		private void ResetParser() { ClearResponse(); }
 		/// <summary>0 when an unfinished upload answered 308 with the range it holds (StartByte follows it), else 600.</summary>
 		private int jS() { return ResolveResumeStatus(); }
 
@@ -149,7 +149,7 @@ namespace CloudStorage {
 		private Task ParsePermissions() { return RefreshCredentialsAsync(); }
 		private Task ParseRevisions() { return InitializeAsync(); }
 		private Task ParseDrives() { return LoadSharedDrivesAsync(); }
-		private Task WritePropertyAsync(string name, bool value) { return R(name, value); }
+		private Task WritePropertyAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
 
 		/// <summary>Each fragment of a resumable upload (TransferBase.TransferFileAsync) goes to the session URL through
 		/// DownloadAsync's machine (ChunkUploadStateMachine: UploadBlockAsync), which moves StartByte on.</summary>

@@ -9,7 +9,7 @@ namespace CloudStorage
             K();
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("path", path);
-            await R("include_deleted", ProgressAbsolute);
+            await WriteJsonBooleanAsync("include_deleted", ProgressAbsolute);
             await JsonBody.EndObjectAsync();
             await SendCommandAsync("https://api.dropboxapi.com/2/files/get_metadata", 2, JsonBody.ToJson());
             await LoadMetadataAsync("/json", options);
@@ -20,9 +20,9 @@ namespace CloudStorage
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("from_path", fromPath);
             await WriteJsonStringAsync("to_path", toPath);
-            await R("autorename", dwh);
+            await WriteJsonBooleanAsync("autorename", dwh);
             // Both the flag name and the endpoint below depend on allowShared.
-            await R(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
+            await WriteJsonBooleanAsync(allowShared ? @"allow_shared_folder" : @"allow_ownership_transfer", allowShared ? allowCopySharedFolders : allowOwnershipTransfers);
             await JsonBody.EndObjectAsync();
             await SendCommandAsync(allowShared ? @"https://api.dropboxapi.com/2/files/copy_v2" : @"https://api.dropboxapi.com/2/files/move_v2", 2, JsonBody.ToJson());
         }
@@ -39,7 +39,7 @@ namespace CloudStorage
                 await JsonBody.WriteNameAsync("cursor");
                 await JsonBody.BeginObjectAsync();
                 await WriteJsonStringAsync("session_id", uploadSessionId.GetText());
-                await m("offset", sinceTicks);
+                await WriteJsonValueAsync("offset", sinceTicks);
                 await JsonBody.EndObjectAsync();
                 await JsonBody.WriteNameAsync("commit");
                 await JsonBody.BeginObjectAsync();
@@ -56,9 +56,9 @@ namespace CloudStorage
             } else {
                 await WriteJsonStringAsync("mode", cursor);
             };
-            await R("autorename", dwh);
-            await f("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
-            await R("mute", muteFileUploads);
+            await WriteJsonBooleanAsync("autorename", dwh);
+            await WriteJsonPropertyAsync("client_modified", f(clientModifiedTime.GetText(), dateFormat.GetText(), @"yyyy-MM-ddTHH:mm:ssZ"), 2);
+            await WriteJsonBooleanAsync("mute", muteFileUploads);
             await JsonBody.EndObjectAsync();
             // Closes the commit object opened above, so the condition must match the earlier one.
             if (sinceTicks > 0 && AutoCloseFlag) {

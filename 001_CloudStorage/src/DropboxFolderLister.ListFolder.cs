@@ -52,13 +52,13 @@ namespace CloudStorage
                         else
                         {
                             await WriteJsonStringAsync("path", path);
-                            await ((ClientBase)this).R("recursive", recurseSubfolders);
-                            await ((ClientBase)this).R("include_deleted", N);
-                            await ((ClientBase)this).R("include_mounted_folders", includeMounted);
+                            await ((ClientBase)this).WriteJsonBooleanAsync("recursive", recurseSubfolders);
+                            await ((ClientBase)this).WriteJsonBooleanAsync("include_deleted", N);
+                            await ((ClientBase)this).WriteJsonBooleanAsync("include_mounted_folders", includeMounted);
                             // A limit of zero or less leaves the page size to the service.
                             if (maxResults > 0)
                             {
-                                await f("limit", maxResults);
+                                await WriteJsonPropertyAsync("limit", maxResults);
                             }
                         }
                         break;
@@ -73,7 +73,7 @@ namespace CloudStorage
                         await WriteJsonStringAsync("mode", modeText.GetText());
                         if (maxRevisionResults > 0)
                         {
-                            await f("limit", maxRevisionResults);
+                            await WriteJsonPropertyAsync("limit", maxRevisionResults);
                         }
                         break;
                     }
@@ -96,10 +96,10 @@ namespace CloudStorage
                             // outer body.
                             await JsonBody.WriteNameAsync("options");
                             await JsonBody.BeginObjectAsync();
-                            await f("path", path, 2);
+                            await WriteJsonPropertyAsync("path", path, 2);
                             FormatEntryState(searchMode, modeText);
                             await WriteJsonStringAsync("file_status", modeText.GetText());
-                            await ((ClientBase)this).R("filename_only", filenameOnly);
+                            await ((ClientBase)this).WriteJsonBooleanAsync("filename_only", filenameOnly);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
                             ParseValues(fileCategories.GetText(), ",", values);
@@ -108,7 +108,7 @@ namespace CloudStorage
                             await X("file_extensions", values, 2);
                             if (maxSearchResults > 0)
                             {
-                                await f("max_results", maxSearchResults);
+                                await WriteJsonPropertyAsync("max_results", maxSearchResults);
                             }
                             await JsonBody.EndObjectAsync();
                         }

@@ -71,7 +71,7 @@ namespace CloudStorage {
 		private Task<bool> HasPathAsync(string path) { return TrySelectAsync(path); }
 		private Task<bool> SelectPathAsync(string path) { return TrySelectAsync(path); }
 		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
-		private Task WriteIntAsync(string name, int value) { return f(name, value); }
+		private Task WriteIntAsync(string name, int value) { return WriteJsonPropertyAsync(name, value); }
 		/// <summary>A plain path ("/a/b") whose parent can be looked up.</summary>
 		private new bool eZ(string value) { return GetLength(value) > 0 && IsValidPath(value); }
 		private void ResetFields() { ResetProperties(); }

@@ -12,7 +12,7 @@ namespace CloudStorage
 			base.K();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
-			await f("parent_rev", updateRevision.GetText(), 2);
+			await WriteJsonPropertyAsync("parent_rev", updateRevision.GetText(), 2);
 			await JsonBody.EndObjectAsync();
 			await SendCommandAsync(permanentlyDelete ? "https://api.dropboxapi.com/2/files/permanently_delete" : "https://api.dropboxapi.com/2/files/delete_v2", 2, JsonBody.ToJson());
 		}
@@ -122,11 +122,11 @@ namespace CloudStorage
 			base.K();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
-			await base.R("recursive", recurseSubfolders);
-			await base.R("include_deleted", N);
-			await base.R("include_mounted_folders", includeMounted);
+			await base.WriteJsonBooleanAsync("recursive", recurseSubfolders);
+			await base.WriteJsonBooleanAsync("include_deleted", N);
+			await base.WriteJsonBooleanAsync("include_mounted_folders", includeMounted);
 			if (maxResults > 0)
-				await f("limit", maxResults);
+				await WriteJsonPropertyAsync("limit", maxResults);
 			await JsonBody.EndObjectAsync();
 			await SendCommandAsync(url.GetText(), 2, JsonBody.ToJson());
 			bool hasCursor = await TrySelectAsync("/json/cursor");

@@ -69,7 +69,7 @@ namespace CloudStorage
 		private async Task ReportErrorAsync(TextBuffer2 error)
 		{
 			TextBuffer2 log = new TextBuffer2();
-			r();
+			ClearResponse();
 			try {
 				JsonDocument.Load(error.GetText());
 				await JsonDocument.ParseAsync();
@@ -132,7 +132,7 @@ namespace CloudStorage
 						}
 						BuildRequestUrl(path, argBuilder);
 						LW(argBuilder.GetText());
-						x(data, 0, count);
+						SetBodyBytes(data, 0, count);
 						await SendWithRetryAsync(total, isLast);
 					} finally {
 						if (offsetBuilder.Length() > 0) {

@@ -720,7 +720,7 @@ namespace CloudStorage {
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
-            return ((ClientBase)this.owner).R("autorename", this.owner.includeDeleted);
+            return ((ClientBase)this.owner).WriteJsonBooleanAsync("autorename", this.owner.includeDeleted);
           case 4:
             return this.owner.JsonBody.EndObjectAsync();
           default:
@@ -827,9 +827,9 @@ namespace CloudStorage {
             // The password is sent only for visibility 2. Any other visibility passes an empty
             // string.
             this.linkRequest.Set((this.owner.createLinkVisibility == 2) ? this.owner.createLinkPassword.GetText() : "");
-            return this.owner.f("link_password", this.linkRequest.GetText(), 2);
+            return this.owner.WriteJsonPropertyAsync("link_password", this.linkRequest.GetText(), 2);
           case 6:
-            return this.owner.f("expires", this.owner.createLinkExpiration.GetText(), 2);
+            return this.owner.WriteJsonPropertyAsync("expires", this.owner.createLinkExpiration.GetText(), 2);
           case 7:
             return this.owner.JsonBody.EndObjectAsync();
           case 8:

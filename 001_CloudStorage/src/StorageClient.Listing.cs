@@ -123,7 +123,7 @@ namespace CloudStorage {
             );
           // Stores the next marker when one is present and pJ() is false; otherwise stores an
           // empty string, which ends marker paging.
-          q(HasMoreResult && !pJ() ? ((ClientBase)this).GetResponseText() : "");
+          q(HasMoreResult && !IsSelectedNull() ? ((ClientBase)this).GetResponseText() : "");
           break;
         case 1:
           await UpdatePagingAsync(dcr);

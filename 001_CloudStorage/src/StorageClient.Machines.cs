@@ -184,7 +184,7 @@ namespace CloudStorage
                                 step = StepTimestamps;
                                 break;
                             }
-                            if (Suspend(Owner.m("file_size", FileSize), 3, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonValueAsync("file_size", FileSize), 3, ref state, ref step)) return false;
                             break;
                         case 3:
                             Resume(ref state);
@@ -206,7 +206,7 @@ namespace CloudStorage
                         case StepTimestamps:
                             // This timestamp is written for both new files and new versions; the
                             // created time below is only set for new files.
-                            if (Suspend(Owner.f("content_modified_at", Owner.clientModifiedTime.GetText(), 2), 5, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonPropertyAsync("content_modified_at", Owner.clientModifiedTime.GetText(), 2), 5, ref state, ref step)) return false;
                             break;
                         case 5:
                             Resume(ref state);
@@ -215,7 +215,7 @@ namespace CloudStorage
                                 step = StepCloseBody;
                                 break;
                             }
-                            if (Suspend(Owner.f("content_created_at", Owner.clientCreatedTime.GetText(), 2), 6, ref state, ref step)) return false;
+                            if (Suspend(Owner.WriteJsonPropertyAsync("content_created_at", Owner.clientCreatedTime.GetText(), 2), 6, ref state, ref step)) return false;
                             break;
                         case 6:
                             Resume(ref state);

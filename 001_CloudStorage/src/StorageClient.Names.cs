@@ -52,9 +52,9 @@ namespace CloudStorage {
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
 		private void SetContentType(string value) { LX(value); }
 		private void SetRequestUrl(string url) { LW(url); }
-		private void SetRequestBody(byte[] data, int offset, int count) { x(data, offset, count); }
+		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
 		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
-		private void ResetResponse() { r(); }
+		private void ResetResponse() { ClearResponse(); }
 		private string GetNodeValue() { return GetResponseText(); }
 		private Task<bool> HasNodeAsync(string path) { return TrySelectAsync(path); }
 		private Task<bool> HasJsonValueAsync(string path) { return TrySelectAsync(path); }
@@ -78,11 +78,11 @@ namespace CloudStorage {
 		private Task SendRequestAsync(string url, int method, string body) { return SendCommandAsync(url, method, body); }
 		private Task WritePropertyAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
 		private Task WriteStringAsync(string name, string value) { return WriteJsonStringAsync(name, value); }
-		private Task WriteValueAsync(string name, string value, int type) { return f(name, value, type); }
-		private Task WriteValuePropertyAsync(string name, string value, int type) { return f(name, value, type); }
-		private Task WriteBoolAsync(string name, bool value) { return R(name, value); }
-		private Task WriteBoolPropertyAsync(string name, bool value) { return R(name, value); }
-		private Task WriteNullAsync(string name) { return f(name, "null", 1); }
+		private Task WriteValueAsync(string name, string value, int type) { return WriteJsonPropertyAsync(name, value, type); }
+		private Task WriteValuePropertyAsync(string name, string value, int type) { return WriteJsonPropertyAsync(name, value, type); }
+		private Task WriteBoolAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
+		private Task WriteBoolPropertyAsync(string name, bool value) { return WriteJsonBooleanAsync(name, value); }
+		private Task WriteNullAsync(string name) { return WriteJsonPropertyAsync(name, "null", 1); }
 		private Task WriteArrayAsync(string name, StringList2 values, int type) { return JsonBody.WriteArrayAsync(name, values, type); }
 		/// <summary>The selected JSON array's values.</summary>
 		private void M(StringList2 values) {

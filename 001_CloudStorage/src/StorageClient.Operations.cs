@@ -31,13 +31,13 @@ bool hasFile = this.IsFileId(resourceId);
 AppendResourcePath("/copy", resourceId, request);
 K();
 await this.JsonBody.BeginObjectAsync();
-await this.f("name", name, 2);
+await this.WriteJsonPropertyAsync("name", name, 2);
 await this.JsonBody.WriteNameAsync("parent");
 await this.JsonBody.BeginObjectAsync();
 await WriteJsonStringAsync("id", StripResourcePrefix(GetLength(parentId) > 0 ? parentId : "d:0"));
 await this.JsonBody.EndObjectAsync();
 // Only files send a version; for folders the value is empty.
-await this.f("version", hasFile ? this.versionId.GetText() : "", 2);
+await this.WriteJsonPropertyAsync("version", hasFile ? this.versionId.GetText() : "", 2);
 await this.JsonBody.EndObjectAsync();
 await this.SendCommandAsync(request.GetText(), 2, this.JsonBody.ToJson());
 string result = await ParseResourceIdAsync(hasFile);

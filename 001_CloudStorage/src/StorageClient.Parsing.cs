@@ -24,11 +24,11 @@ namespace CloudStorage {
 				}
 				item.ps(1);
 			}
-			if (await this.TrySelectAsync(prefix, "/content_created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_created_at") && !this.IsSelectedNull())
 			{
 				item.p(base.GetResponseText());
 			}
-			if (await this.TrySelectAsync(prefix, "/content_modified_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/content_modified_at") && !this.IsSelectedNull())
 			{
 				item.v(base.GetResponseText());
 			}
@@ -36,7 +36,7 @@ namespace CloudStorage {
 			{
 				item.a(base.GetResponseText());
 			}
-			if (await this.TrySelectAsync(prefix, "/created_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/created_at") && !this.IsSelectedNull())
 			{
 				item.q(base.GetResponseText());
 			}
@@ -44,11 +44,11 @@ namespace CloudStorage {
 			{
 				item.l(base.GetResponseText());
 			}
-			if (await this.TrySelectAsync(prefix, "/etag") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/etag") && !this.IsSelectedNull())
 			{
 				item.D(base.GetResponseText());
 			}
-			if (await this.TrySelectAsync(prefix, "/expires_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/expires_at") && !this.IsSelectedNull())
 			{
 				item.U(base.GetResponseText());
 			}
@@ -91,12 +91,12 @@ namespace CloudStorage {
 			{
 				item.pp(this.BuildResourceId(base.GetResponseText(), false));
 			}
-			if (await this.TrySelectAsync(prefix, "/purged_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/purged_at") && !this.IsSelectedNull())
 			{
 				item.pv(base.GetResponseText());
 			}
 			// The shared-link fields below are read only when this outer check passes.
-			if (await this.TrySelectAsync(prefix, "/shared_link") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/shared_link") && !this.IsSelectedNull())
 			{
 				if (await this.TrySelectAsync(prefix, "/shared_link/url"))
 				{
@@ -110,11 +110,11 @@ namespace CloudStorage {
 				{
 					item.pj(base.v());
 				}
-				if (await this.TrySelectAsync(prefix, "/shared_link/download_url") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/download_url") && !this.IsSelectedNull())
 				{
 					item.pN(base.GetResponseText());
 				}
-				if (await this.TrySelectAsync(prefix, "/shared_link/unshared_at") && !this.pJ())
+				if (await this.TrySelectAsync(prefix, "/shared_link/unshared_at") && !this.IsSelectedNull())
 				{
 					item.pR(base.GetResponseText());
 				}
@@ -142,7 +142,7 @@ namespace CloudStorage {
 			{
 				item.pU(CompareNames("active", base.GetResponseText()) != 0);
 			}
-			if (await this.TrySelectAsync(prefix, "/trashed_at") && !this.pJ())
+			if (await this.TrySelectAsync(prefix, "/trashed_at") && !this.IsSelectedNull())
 			{
 				item.pi(base.GetResponseText());
 			}
@@ -202,7 +202,7 @@ namespace CloudStorage {
 				}
 				await this.SendCommandAsync(url.GetText(), 1, "");
 				this.JsonDocument.e(true);
-				if (!await this.c("/json/entries", page))
+				if (!await this.TryReadValueAsync("/json/entries", page))
 				{
 					throw new ApiException(600, "Failed to commit resumable upload.");
 				}

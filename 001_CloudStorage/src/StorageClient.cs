@@ -427,12 +427,12 @@ namespace CloudStorage
         private bool IsFolderId(string id)
         {
             // A bare "d:" with nothing after it is not taken as a folder id.
-            return base.GetLength(id) > 2 && l("d:", id, 2) == 0;
+            return base.GetLength(id) > 2 && CompareStart("d:", id, 2) == 0;
         }
 
         private bool IsFileId(string id)
         {
-            return base.GetLength(id) > 2 && l("f:", id, 2) == 0;
+            return base.GetLength(id) > 2 && CompareStart("f:", id, 2) == 0;
         }
 
         private string EscapeJsonPointer(string value)
@@ -515,7 +515,7 @@ namespace CloudStorage
             // read above.
             for (JsonNode node = JsonDocument.GetNode().GetFirstChild(); null != node; node = node.GetNext())
             {
-                if (l("$", node.GetName(), 1) != 0)
+                if (CompareStart("$", node.GetName(), 1) != 0)
                 {
                     ItemFilter item = new ItemFilter();
                     item.e(parent.GetText());

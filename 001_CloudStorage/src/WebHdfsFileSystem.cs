@@ -261,7 +261,7 @@ namespace CloudStorage
 			TextBuffer2 target = new TextBuffer2();
 			StringList2 sources = new StringList2();
 
-			if (l("/", targetFilePath, 1) != 0) {
+			if (CompareStart("/", targetFilePath, 1) != 0) {
 				target.Append('/');
 			}
 
@@ -274,7 +274,7 @@ namespace CloudStorage
 			}
 
 			for (int index = 0; index < sources.Count(); index++) {
-				if (l("/", sources.Get(index), 1) != 0) {
+				if (CompareStart("/", sources.Get(index), 1) != 0) {
 					ExtraBuffer.Set("/");
 					ExtraBuffer.Append(sources.Get(index));
 					sources.SetItem(index, ExtraBuffer.GetText());
@@ -405,7 +405,7 @@ namespace CloudStorage
 
 			url.Set(basePath.GetText());
 
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				url.Append('/');
 			}
 
@@ -417,7 +417,7 @@ namespace CloudStorage
 
 		private void NormalizePath(String path, TextBuffer2 result) {
 			result.Clear();
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				result.Append('/');
 			}
 
@@ -541,9 +541,9 @@ namespace CloudStorage
 					TextBuffer2 item = new TextBuffer2();
 					X(typeQuotaPath, index);
 					item.Set(GetResponseText());
-					q(typeQuotaPath, index, "/quota");
+					SelectUnderChild(typeQuotaPath, index, "/quota");
 					long quota = GetResponseLong();
-					q(typeQuotaPath, index, "/consumed");
+					SelectUnderChild(typeQuotaPath, index, "/consumed");
 					long consumed = GetResponseLong();
 
 					summary.R(quota, item.GetText(), consumed);
@@ -558,7 +558,7 @@ namespace CloudStorage
 			TextBuffer2 parentPath = new TextBuffer2();
 
 			int count;
-			if (l("/", path, 1) != 0) {
+			if (CompareStart("/", path, 1) != 0) {
 				parentPath.Append('/');
 			}
 			parentPath.Append(path);
@@ -664,7 +664,7 @@ namespace CloudStorage
 			AddHeader("noredirect", "true");
 			await SendCommandAsync(location.GetText(), method, "");
 
-			bool found = await c("/json/Location", location);
+			bool found = await TryReadValueAsync("/json/Location", location);
 			if (!found || location.Length() == 0) {
 				throw new ApiException(600, "Server didn't redirect to a data node.");
 			}
@@ -811,7 +811,7 @@ namespace CloudStorage
 				await J(StringUtil2.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 
 				base.LW(requestUrl.GetText());
-				x(data, 0, length);
+				SetBodyBytes(data, 0, length);
 				await SendWithRetryAsync(method, retry);
 			}
 			finally
@@ -831,7 +831,7 @@ namespace CloudStorage
 
 		protected internal override async Task HandleRemoteErrorAsync(TextBuffer2 response) {
 			TextBuffer2 message = new TextBuffer2();
-			r();
+			ClearResponse();
 
 			try
 			{

@@ -570,23 +570,23 @@ namespace CloudStorage {
             // An empty value counts as valid. Otherwise the value must be longer than one
             // character, so "/" alone fails. It must also begin with "/" and contain "id:"
             // nowhere, which keeps Id forms off the plain-path route.
-            return length == 0 || length > 1 && l("/", value, 1) == 0 && !value.Contains("id:");
+            return length == 0 || length > 1 && CompareStart("/", value, 1) == 0 && !value.Contains("id:");
         }
         private bool IsIdPath(string value) {
             // The length test has to run first, because string.IndexOf(char, int) throws when the
             // start index lies past the end of the string. IndexOf from index 4 returns -1 or a
             // position of 4 or more, so the last test holds only when a '/' follows the prefix.
             // For example "id:abc/x" passes, while "id:abc" does not and is left to IsId.
-            return this.GetLength(value) > 6 && l("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
+            return this.GetLength(value) > 6 && CompareStart("id:", value, 3) == 0 && !(value.IndexOf('/', 4) < 4);
         }
         private bool IsId(string value) {
             // Counterpart of IsIdPath: here the value may contain no '/' at all, so a value passes
             // at most one of the two tests.
-            return this.GetLength(value) > 3 && l("id:", value, 3) == 0 && value.IndexOf('/') == -1;
+            return this.GetLength(value) > 3 && CompareStart("id:", value, 3) == 0 && value.IndexOf('/') == -1;
         }
         private bool IsRevision(string value) {
             // Used by SetRevisionId and ValidatePath. "rev:" on its own fails the length test.
-            return this.GetLength(value) > 4 && l("rev:", value, 4) == 0;
+            return this.GetLength(value) > 4 && CompareStart("rev:", value, 4) == 0;
         }
         private System.Threading.Tasks.Task ListFolderInternalAsync(int mode, string path, string query) {
             return ListFolder(mode, path, query);
