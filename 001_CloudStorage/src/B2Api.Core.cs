@@ -144,12 +144,12 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         base.ResetState();
       }
 
-      base.ir("");
+      base.SetUser("");
       base.@in("");
-      base.GB("");
-      base.LX("");
+      base.SetAuthorizationValue("");
+      base.SetRequestContentType("");
       base.SetOtherHeaders("");
-      base.GN("");
+      base.SetBodyContentType("");
     }
 
     #endregion
@@ -284,7 +284,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       jy(bucketId.GetText(), "The ApplicationKey property must be set before calling this method.");
       ig(0);
 
-      base.ir(bucketName.GetText());
+      base.SetUser(bucketName.GetText());
       base.@in(bucketId.GetText());
       authStage = -1;
       await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");

@@ -49,7 +49,7 @@ namespace CloudStorage
 
                 // Without an explicit content type "b2/x-auto" is sent, which asks the service to
                 // choose the type itself.
-                GN(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
+                SetBodyContentType(contentType_.Length > 0 ? contentType_.Value : "b2/x-auto");
 
                 AddRequestHeaderIfNotEmpty("X-Bz-Info-src_last_modified_millis", srcLastModified_.Value);
 

@@ -140,13 +140,13 @@ namespace CloudStorage {
 		private Task FetchApiResult(string path, UploadEvents file) { return WriteStreamAsync(path, file); }
 		private Task ReceiveHttpResponse() { return ResetUploadAsync(); }
 		/// <summary>The Authorization value of an upload (the upload URL's token) or a download.</summary>
-		private void SetUploadUrl(string token) { GB(token); }
-		private void SetRemoteFileName(string token) { GB(token); }
+		private void SetUploadUrl(string token) { SetAuthorizationValue(token); }
+		private void SetRemoteFileName(string token) { SetAuthorizationValue(token); }
 
 		/// <summary>A custom request (SendRequest) with the caller's authorization token: stage 1, so a bad token is error 701.</summary>
 		private async Task p(string url, int method, string token, bool readBody) {
 			authStage = 1;
-			GB(token);
+			SetAuthorizationValue(token);
 			await SendRequestAsync2(url, method, "", readBody);
 		}
 		/// <summary>Request logging, the start byte (-1: left) and the data limit of the next request.</summary>

@@ -43,12 +43,12 @@ namespace CloudStorage
             {
                 if (authStage == 0)
                 {
-                    GB(lastError.GetText());
+                    SetAuthorizationValue(lastError.GetText());
                 }
                 BuildRequestUrl(fileName, response);
                 ParseHeaders();
                 SerializeHeaders();
-                LW(response.GetText());
+                SetTargetUrl(response.GetText());
                 SetBodyBytes(data, 0, length);
                 await SendWithRetryAsync(partIndex, isFinal);
             }

@@ -406,7 +406,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   public async Task RefreshCredentialsAsync()
   {
     await credentials.v(true);
-    base.GB(credentials.M());
+    base.SetAuthorizationValue(credentials.M());
   }
 
   private void EnsureContainerSet()
@@ -536,17 +536,17 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // account key.
     if (authorizationValue.Length() == 0) {
       if (base.GetLength(credentials.M()) > 0) {
-        base.GB(credentials.M());
+        base.SetAuthorizationValue(credentials.M());
       } else {
         TextBuffer2 cns = new TextBuffer2();
         TextBuffer2 cnf = new TextBuffer2();
         this.WriteHttpMethod(cod, cns);
         requestSigner.R(accountHost.GetText(), accountKey.GetText());
         requestSigner.W(cns.GetText(), cne, AdditionalHeaders, ico, cnf);
-        base.GB(cnf.GetText());
+        base.SetAuthorizationValue(cnf.GetText());
       }
     } else {
-      base.GB(authorizationValue.GetText());
+      base.SetAuthorizationValue(authorizationValue.GetText());
     }
   }
 
@@ -567,8 +567,8 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   {
     base.ResetRequestState();
 
-    base.GB("");
-    base.LX("");
+    base.SetAuthorizationValue("");
+    base.SetRequestContentType("");
     base.SetOtherHeaders("");
     base.GN("");
   }

@@ -78,8 +78,8 @@ namespace CloudStorage {
     private void fj() { ParseResponseHeaders(); }
     private void fC(int method, string url) { SignAndSend(method, url); }
     private void fd() { WriteMetadataHeaders(); }
-    private void pZ(string url) { base.LW(url); }
-    private void pN(string authorization) { base.GB(authorization); }
+    private void pZ(string url) { base.SetTargetUrl(url); }
+    private void pN(string authorization) { base.SetAuthorizationValue(authorization); }
     private new Task h(string blobName, string snapshotId, RequestContext blob) { return GetBlobPropertiesAsync(blobName, snapshotId, blob); }
     private new Task p(string blobName, string sourceName) { return UploadBlockBlobAsync(blobName, sourceName); }
     private Task f(string id, int blockListType) { return AddBlockListEntryAsync(id, blockListType); }

@@ -39,7 +39,7 @@ namespace CloudStorage {
 		public new bool v() { return S(); }
 
 		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
-		public void ce(string value) { ((HttpRequestSender)this).GB(value); }
+		public void SetRawAuthorization(string value) { ((HttpRequestSender)this).SetAuthorizationValue(value); }
 		/// <summary>The request body: count bytes of data from offset.</summary>
 		public void SetBodyBytes(byte[] data, int offset, int count) {
 			byte[] body = new byte[count];
@@ -50,7 +50,7 @@ namespace CloudStorage {
 
 	internal partial class HttpRequestSender {
 		/// <summary>The Content-Type of the request body (as LX sets it).</summary>
-		protected internal string eV() { return contentType2; }
+		protected internal string GetRequestContentType() { return contentType2; }
 	}
 
 	/// <summary>Writes a JSON request body step by step: WriteNameAsync names the next object or array, BeginObjectAsync/EndObjectAsync open and

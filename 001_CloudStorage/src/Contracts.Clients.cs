@@ -35,7 +35,7 @@ namespace CloudStorage {
 		}
 		/// <summary>Makes the access token the request's Bearer authorization.</summary>
 		public virtual Task AuthorizeAsync() {
-			if (accessToken.Length > 0) GB("Bearer " + accessToken);
+			if (accessToken.Length > 0) SetAuthorizationValue("Bearer " + accessToken);
 			return Task.FromResult(0);
 		}
 		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
@@ -44,12 +44,12 @@ namespace CloudStorage {
 			chunk.Load(tb());
 			return Task.FromResult(0);
 		}
-		public virtual new string dy() { return base.dy(); }
+		public virtual new string GetAuthorizationValue() { return base.GetAuthorizationValue(); }
 		/// <summary>A GET of the URL in request, the body read into the JSON reader.</summary>
 		protected internal virtual Task ExecuteRequestAsync(TextBuffer2 request) { return SendCommandAsync(request.GetText(), 1, ""); }
 		/// <summary>The client's config level; the rest goes to the transfer settings.</summary>
 		protected internal virtual Task<string> ExecuteRequestAsync(CommandRequest request) { return ExecuteBaseRequestAsync(request); }
-		public virtual new void GB(string value) { base.GB(value); }
+		public virtual new void SetAuthorizationValue(string value) { base.SetAuthorizationValue(value); }
 		public virtual string GetAccessToken() { return accessToken; }
 		public virtual void SetAccessToken(string value) { accessToken = value ?? ""; }
 		public virtual int GetAuthMechanism() { return authMechanism; }
@@ -110,7 +110,7 @@ namespace CloudStorage {
 			if (length < 0 || length > data.Length) length = data.Length;
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
-			LW(url);
+			SetTargetUrl(url);
 			LF(body);
 			await SendWithRetryAsync(method, retry);
 		}
@@ -136,7 +136,7 @@ namespace CloudStorage {
 		}
 		public new Task<string> G(CommandRequest request) { return ProcessRequestAsync(request); }
 		/// <summary>The Content-Type of the request body.</summary>
-		public void GN(string value) { LX(value); }
+		public void SetBodyContentType(string value) { SetRequestContentType(value); }
 		/// <summary>Writes a JSON string property.</summary>
 		public Task WriteJsonStringAsync(string name, string value) {
 			RequestJson.String(name, value);
@@ -145,14 +145,14 @@ namespace CloudStorage {
 		/// <summary>The value at the selected JSON path.</summary>
 		public string GetResponseText() { return ResponseJson.GetXText(); }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
-		public new void ir(string value) { base.ir(value); }
+		public new void SetUser(string value) { base.SetUser(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
 		public new void K() {
 			ResetRequestState();
 			ResetJsonWriter();
 		}
-		public new void LW(string value) { base.LW(value); }
-		public new void LX(string value) { base.LX(value); }
+		public new void SetTargetUrl(string value) { base.SetTargetUrl(value); }
+		public new void SetRequestContentType(string value) { base.SetRequestContentType(value); }
 		/// <summary>Writes a JSON property whose value is a number or a boolean.</summary>
 		public Task WriteJsonValueAsync(string name, object value) {
 			if (value is bool) RequestJson.Boolean(name, (bool)value);
@@ -199,7 +199,7 @@ namespace CloudStorage {
 			if (length < 0 || length > data.Length) length = data.Length;
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
-			LW(command);
+			SetTargetUrl(command);
 			LF(body);
 			await SendWithRetryAsync(expectedCode, flag);
 		}
@@ -262,15 +262,15 @@ namespace CloudStorage {
 			value.Set(node.InnerText);
 			return Task.FromResult(true);
 		}
-		public new void GB(string value) { base.GB(value); }
+		public new void SetAuthorizationValue(string value) { base.SetAuthorizationValue(value); }
 		public int GetNodeCount() { return C(); }
 		public string GetNodeText() { return selected == null ? "" : selected.InnerText; }
 		/// <summary>The Content-Type of the request body.</summary>
-		public void GN(string value) { LX(value); }
+		public void GN(string value) { SetRequestContentType(value); }
 		public bool HasResponseText() { return responseXml != null; }
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
-		public new void LW(string value) { base.LW(value); }
-		public new void LX(string value) { base.LX(value); }
+		public new void SetTargetUrl(string value) { base.SetTargetUrl(value); }
+		public new void SetRequestContentType(string value) { base.SetRequestContentType(value); }
 		/// <summary>The selected element's name.</summary>
 		public string q() { return selected == null ? "" : selected.LocalName; }
 		/// <summary>Selects the node at a path; error 102 when there is none.</summary>

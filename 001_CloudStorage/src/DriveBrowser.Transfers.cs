@@ -36,7 +36,7 @@ namespace CloudStorage {
                 // the finally block, so a failed upload leaves the client's settings unchanged.
                 int chunkIndex = tX();
                 try {
-                    contentType.Set(eV());
+                    contentType.Set(GetRequestContentType());
                     metadataBuffer.Set(GetOtherHeaders());
                     ClearLogs();
                     LogRequestResponse = true;
@@ -47,7 +47,7 @@ namespace CloudStorage {
                         X("content", Item.Name(), contentBuffer);
                         Ij();
                         AddHeader("@microsoft.graph.conflictBehavior", conflictBehavior.GetText());
-                        LX("application/octet-stream");
+                        SetRequestContentType("application/octet-stream");
                         try {
                             BeginNestedProgress(0);
                             await SendCommandAsync(contentBuffer.GetText(), 5, "");
@@ -57,7 +57,7 @@ namespace CloudStorage {
                     }
                     else if (!AutoCloseFlag || StartByte <= 0) {
                         await CreateUploadSessionAsync(Item, IsNewUpload);
-                        LX("application/octet-stream");
+                        SetRequestContentType("application/octet-stream");
                         if (AutoCloseFlag) {
                             iS(0);
                             await TransferFileAsync(byteCount, chunk, tempFile.GetText());
@@ -66,7 +66,7 @@ namespace CloudStorage {
                             await U(byteCount, tempFile.GetText());
                     }
                     else {
-                        LX("application/octet-stream");
+                        SetRequestContentType("application/octet-stream");
                         iS(0);
                         await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                     }
@@ -75,7 +75,7 @@ namespace CloudStorage {
                     // The temporary file is removed only when this call created it.
                     if (hasUploaded)
                         DeleteFileQuietly(tempFile.GetText());
-                    LX(contentType.GetText());
+                    SetRequestContentType(contentType.GetText());
                     SetOtherHeaders(metadataBuffer.GetText());
                     iS(chunkIndex);
                     LogRequestResponse = false;
@@ -192,24 +192,24 @@ namespace CloudStorage {
             if (authorizer.x() && !preAuthenticatedUrl && accessTokenSetting.Length() == 0) {
                 if (authorizer.I())
                     await authorizer.v(false);
-                ce(authorizer.M());
+                SetRawAuthorization(authorizer.M());
             }
             TextBuffer2 headerBuffer = new TextBuffer2();
             TextBuffer2 extraBuffer = new TextBuffer2();
             try {
                 if (preAuthenticatedUrl) {
                     extraBuffer.Set(GetAuthorization());
-                    ce("");
+                    SetRawAuthorization("");
                 }
                 i(Path, headerBuffer);
-                LW(headerBuffer.GetText());
+                SetTargetUrl(headerBuffer.GetText());
                 SetBodyBytes(Data, 0, Length);
                 await SendWithRetryAsync(Attempts, UseFallback);
             }
             finally {
                 // The value saved above is put back only if one was saved.
                 if (extraBuffer.Length() > 0)
-                    ce(extraBuffer.GetText());
+                    SetRawAuthorization(extraBuffer.GetText());
                 if (!LogRequestResponse)
                     ClearLogs();
                 LogTransfer();

@@ -66,7 +66,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       // -1 is the only value below 1 that SetMaxResults accepts.
       maxResultsValue = -1;
       renameOnConflict = false;
-      LX("application/json");
+      SetRequestContentType("application/json");
       iS(1);
       driveIdValue.Clear();
       conflictBehavior.Clear();
@@ -102,14 +102,14 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// <summary>
   /// The access token used to authenticate requests.
   /// </summary>
-  public override void GB(string value)
+  public override void SetAuthorizationValue(string value)
   {
       // The token is kept locally so that dy returns it, and is also passed to the base client.
       accessTokenValue.Set(value);
-      base.GB(value);
+      base.SetAuthorizationValue(value);
   }
   
-  public override string dy()
+  public override string GetAuthorizationValue()
   {
       return accessTokenValue.GetText();
   }

@@ -373,8 +373,8 @@ namespace CloudStorage {
         }
         private System.Threading.Tasks.Task InitializeBaseAsync() => base.ConnectAsync();
         private System.Threading.Tasks.Task<string> GetFieldValueAsync(CommandRequest request) => base.ProcessRequestAsync(request);
-        private void SetBaseUrl(string url) => base.GB(url);
-        private void LogWarning(string message) => base.LW(message);
+        private void SetBaseUrl(string url) => base.SetAuthorizationValue(url);
+        private void LogWarning(string message) => base.SetTargetUrl(message);
         private sealed class ConnectState : System.Runtime.CompilerServices.IAsyncStateMachine {
             public int State;
             public System.Runtime.CompilerServices.AsyncTaskMethodBuilder Builder;

@@ -141,7 +141,7 @@ namespace CloudStorage
 			this.includeTrashed = false;
 			this.isDownloadEnabled = false;
 
-			this.LX("application/json");
+			this.SetRequestContentType("application/json");
 
 			// Lists and options are reset in place rather than replaced. Any reference a caller
 			// got from an accessor such as GetExcludedFileIds stays attached to this client and
@@ -201,16 +201,16 @@ namespace CloudStorage
 		/// The value is stored in contentType before the base class sees it, so contentType already
 		/// holds the new value if the base call throws.
 		/// </summary>
-		public override void GB(string value)
+		public override void SetAuthorizationValue(string value)
 		{
 			this.contentType.Set(value);
-			base.GB(value);
+			base.SetAuthorizationValue(value);
 		}
 
 		/// <summary>
 		/// Reads the copy kept by GB instead of asking the base class.
 		/// </summary>
-		public override string dy()
+		public override string GetAuthorizationValue()
 		{
 			return contentType.GetText();
 		}

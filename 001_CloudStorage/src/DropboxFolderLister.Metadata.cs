@@ -156,10 +156,10 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     // Header, metadata and the iS setting are saved first so the finally block can restore them
     // even when the upload throws.
     try {
-      savedHeader.Set(eV());
+      savedHeader.Set(GetRequestContentType());
       savedMetadata.Set(GetOtherHeaders());
       ClearLogs();
-      LX("application/octet-stream");
+      SetRequestContentType("application/octet-stream");
       LogRequestResponse = true;
       TextBuffer2 arg = new TextBuffer2();
       // Session uploads send the chunks, then commit with upload_session/finish. The session state
@@ -179,7 +179,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       arg = null;
     } finally {
       if (isTempFile) DeleteFileQuietly(tempFile.GetText());
-      LX(savedHeader.GetText());
+      SetRequestContentType(savedHeader.GetText());
       SetOtherHeaders(savedMetadata.GetText());
       iS(savedSetting);
       LogRequestResponse = false;

@@ -78,7 +78,7 @@ namespace CloudStorage {
 		private void ValidateResource(string parameterName, string value, bool allowRelative, bool allowIdPath, bool allowId, bool allowRevision, bool allowEmpty, TextBuffer2 output) { ValidatePath(parameterName, value, allowRelative, allowIdPath, allowId, allowRevision, allowEmpty, output); }
 		private void WriteSharingPolicy(int value, TextBuffer2 output) { FormatVisibility(value, output); }
 		private string po() { return GetAuthorization(); }
-		private void Ql(string value) { ce(value); }
+		private void Ql(string value) { SetRawAuthorization(value); }
 
 		private Task RunFolderOperationAsync(int mode, string path, string query) { return ListFolderInternalAsync(mode, path, query); }
 		private Task ParseSharedLinksAsync() { return LoadSharedLinksAsync(); }

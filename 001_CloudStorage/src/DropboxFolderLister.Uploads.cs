@@ -127,11 +127,11 @@ namespace CloudStorage
 							Ql("");
 						}
 						if (omitRequestBody) {
-							tagBuilder.Set(eV());
-							LX("");
+							tagBuilder.Set(GetRequestContentType());
+							SetRequestContentType("");
 						}
 						BuildRequestUrl(path, argBuilder);
-						LW(argBuilder.GetText());
+						SetTargetUrl(argBuilder.GetText());
 						SetBodyBytes(data, 0, count);
 						await SendWithRetryAsync(total, isLast);
 					} finally {
@@ -139,7 +139,7 @@ namespace CloudStorage
 							Ql(offsetBuilder.GetText());
 						}
 						if (tagBuilder.Length() > 0) {
-							LX(tagBuilder.GetText());
+							SetRequestContentType(tagBuilder.GetText());
 						}
 						// Logs are dropped unless request and response logging is on, but the
 						// transfer record is always written and the request state always reset,

@@ -901,7 +901,7 @@ namespace CloudStorage {
 			signer.n(bytes);
 		SignRequest(dimension, u.GetText());
 		ApplyRequestHeaders();
-		base.LW(u.GetText());
+		base.SetTargetUrl(u.GetText());
 		x(buffer,0,bytes);
 		await SendWithRetryAsync(dimension, position);
 	}
@@ -1050,7 +1050,7 @@ namespace CloudStorage {
 	WriteHttpMethod(type, method);
 	signer.R(accountName.GetText(),accessKey.GetText());
 	signer.W(method.GetText(), path, AdditionalHeaders, ico, sign);
-	GB(sign.GetText());
+	SetAuthorizationValue(sign.GetText());
 }
  private void ApplyRequestHeaders()  {
 	TextBuffer2 headers;
@@ -1068,8 +1068,8 @@ namespace CloudStorage {
 }
  protected internal override void ResetRequestState()  {
 	base.ResetRequestState();
-	base.GB("");
-	base.LX("");
+	base.SetAuthorizationValue("");
+	base.SetRequestContentType("");
 	base.SetOtherHeaders("");
 	base.SetLastRequestText("");
 }

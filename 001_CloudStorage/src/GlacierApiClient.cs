@@ -1644,7 +1644,7 @@ namespace CloudStorage
 			GetRegionFromUrl(requestUrl, regionName);
 			ConfigureSigner();
 			signer.n(false, method, regionName.GetText(), requestUrl, AdditionalHeaders, ico, payloadHash.GetText(), authorization);
-			GB(authorization.GetText());
+			SetAuthorizationValue(authorization.GetText());
 		}
 		private async System.Threading.Tasks.Task SendRequestAsync()
 		{

@@ -220,8 +220,8 @@ namespace CloudStorage {
 		protected internal string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
 		protected internal void ig(int scheme) { SetAuthScheme(scheme); }
-		protected internal void GB(string value) { SetAuthorization(value); }
-		protected internal string dy() { return GetAuthorization(); }
+		protected internal void SetAuthorizationValue(string value) { SetAuthorization(value); }
+		protected internal string GetAuthorizationValue() { return GetAuthorization(); }
 		protected internal string er() { return GetUserAgent(); }
 		protected internal void id(string value) { SetUserAgent(value); }
 		private bool AQ() { return GetKeepAlive(); }
@@ -264,7 +264,7 @@ namespace CloudStorage {
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
 		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>
-		protected internal void ir(string user) { referer = user ?? ""; }
+		protected internal void SetUser(string user) { referer = user ?? ""; }
 		/// <summary>The password.</summary>
 		protected internal void @in(string password) { acceptHeader = password ?? ""; }
 		protected internal string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
@@ -353,9 +353,9 @@ namespace CloudStorage {
 		/// <summary>The post data of the next request.</summary>
 		protected internal void LF(byte[] data) { fqk = data ?? new byte[0]; }
 		/// <summary>The Content-Type of the next request's body.</summary>
-		protected internal void LX(string value) { contentType2 = value ?? ""; }
+		protected internal void SetRequestContentType(string value) { contentType2 = value ?? ""; }
 		/// <summary>The URL of the next request.</summary>
-		protected internal void LW(string url) { SetUrl(url ?? ""); }
+		protected internal void SetTargetUrl(string url) { SetUrl(url ?? ""); }
 		/// <summary>A listening connection ended: reported as a connection status.</summary>
 		protected internal Task HandleStatusAsync(int code, string text) {
 			NotifyConnectionStatus("Disconnected", code, text, "");

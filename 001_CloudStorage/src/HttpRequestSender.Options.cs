@@ -68,9 +68,9 @@ namespace CloudStorage
 				{
 					// The pending iq(false) call is waited on before the value is read.
 					AsyncHelper.RunSync(this.iq(false));
-					return this.dy();
+					return this.GetAuthorizationValue();
 				}
-				this.GB(v.GetValue());
+				this.SetAuthorizationValue(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("AuthorizationString"))
@@ -443,7 +443,7 @@ namespace CloudStorage
 			else if (v.Matches("KerberosToken") && !v.IsQuery())
 			{
 				this.ig(2);
-				this.GB("Negotiate " + v.GetValue());
+				this.SetAuthorizationValue("Negotiate " + v.GetValue());
 				return "";
 			}
 			else if (v.Matches("NegotiatedHTTPVersion") && v.IsQuery())

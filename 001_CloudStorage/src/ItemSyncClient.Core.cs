@@ -30,7 +30,7 @@ return base.ExecuteBaseAsync();
 return base.ExecuteBaseRequestAsync(request);
  }
  private void StoreBaseValue(string value) {
-base.GB(value);
+base.SetAuthorizationValue(value);
  }
  private void BuildUrl(int operation, TextBuffer2 url) {
  AdditionalHeaders.Clear();

@@ -131,7 +131,7 @@ namespace CloudStorage
 			maxResults = -1;
 			fileSize = 0L;
 			iS(1);
-			this.LX("application/json");
+			this.SetRequestContentType("application/json");
 			shareSettings.Clear();
 			permissionMessage.Clear();
 			sessionInfo.Clear();
@@ -205,7 +205,7 @@ namespace CloudStorage
 			// that same processed value.
 			baseUrl.Set(aa);
 			baseUrl.UrlDecode();
-			GB(baseUrl.GetText());
+			SetAuthorizationValue(baseUrl.GetText());
 		}
 		public string GetBaseUrl()
 		{

@@ -9,8 +9,8 @@ namespace CloudStorage {
 			// {"error":...} can still be read and reported.
 			try {
 				this.LF(StringUtil2.GetBytes(RequestUrl));
-				this.LX("application/x-www-form-urlencoded");
-				this.LW(RequestBody);
+				this.SetRequestContentType("application/x-www-form-urlencoded");
+				this.SetTargetUrl(RequestBody);
 				await this.LY(2);
 			} catch (ApiException CaughtError) {
 				PendingError = CaughtError;
@@ -310,12 +310,12 @@ namespace CloudStorage {
 				FormBody.AppendUrlEncoded(this.FormVarValues.Get(FieldIndex));
 			}
 			try {
-				this.ir((this.Username.Length > 0) ? this.Username : this.clientId);
+				this.SetUser((this.Username.Length > 0) ? this.Username : this.clientId);
 				this.@in(this.clientSecret);
 				await this.PostFormAsync(this.serverTokenUrl, FormBody.GetText(),true);
 			}
 			finally {
-				this.ir("");
+				this.SetUser("");
 				this.@in("");
 			}
 		}

@@ -181,7 +181,7 @@ namespace CloudStorage {
 		/// <summary>Action 0 of the request loop: gets the token (kept bare) and makes "Bearer token" the request's Authorization.</summary>
 		protected internal override async Task u() {
 			string token = await AcquireTokenAsync(clientProfile == 0 || clientProfile == 3);
-			GB(token.Length == 0 ? "" : "Bearer " + token);
+			SetAuthorizationValue(token.Length == 0 ? "" : "Bearer " + token);
 		}
 
 		/// <summary>The OAuth config level; other names go to the HTTP level.</summary>

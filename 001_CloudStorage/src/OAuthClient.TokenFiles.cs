@@ -307,7 +307,7 @@ namespace CloudStorage {
       string responseText = null;
       try {
         LF(CharsetHolder.awa);
-        LW(TokenInfoUrl + "?access_token=" + ReadAccessToken());
+        SetTargetUrl(TokenInfoUrl + "?access_token=" + ReadAccessToken());
         await LY(1);
       } catch (ApiException caughtError) {
         loginError = caughtError;

@@ -244,12 +244,12 @@ internal partial class OAuthClient: HttpRequestSender {
     // The client credentials are set just for this request and cleared in finally so later
     // requests do not carry them.
     try {
-      ir(clientId);
+      SetUser(clientId);
       @in(clientSecret);
       await e(serverTokenUrl, body.GetText(), true);
     }
     finally {
-      ir("");
+      SetUser("");
       @in("");
     }
   }

@@ -450,7 +450,7 @@ namespace CloudStorage {
                 if ((this.AuthMethod == 1))
                 {
                     this.ig(0);
-                    this.ir(this.clientId);
+                    this.SetUser(this.clientId);
                     this.@in(this.clientSecret);
                 }
                 else
@@ -511,13 +511,13 @@ namespace CloudStorage {
             string savedAuth;
             // The current authorization value is saved so the finally block can restore it. The
             // discovery call temporarily replaces it with a bearer token.
-            savedAuth = this.dy();
+            savedAuth = this.GetAuthorizationValue();
             string resourceId = null;
             try
             {
                 await this.uk();
-                this.GB(String.Concat("Bearer ", StringUtil2.EncodeString(3, this.currentAccessToken)));
-                this.LW("https://api.office.com/discovery/v2.0/me/services");
+                this.SetAuthorizationValue(String.Concat("Bearer ", StringUtil2.EncodeString(3, this.currentAccessToken)));
+                this.SetTargetUrl("https://api.office.com/discovery/v2.0/me/services");
                 await this.LY(1);
             }
             catch (ApiException caughtError)
@@ -528,7 +528,7 @@ namespace CloudStorage {
             }
             finally
             {
-                this.GB(savedAuth);
+                this.SetAuthorizationValue(savedAuth);
             }
 
             string json;

@@ -167,7 +167,7 @@ namespace CloudStorage {
             this.session.isDisposed = false;
             this.session.thumbnailFormat = 0;
             this.session.thumbnailSize = 0;
-            this.session.LX("application/json");
+            this.session.SetRequestContentType("application/json");
             this.session.iS(1);
             this.session.pageMetadata.U();
             this.session.createLinkExpiration.Clear();

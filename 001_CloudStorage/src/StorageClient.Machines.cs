@@ -125,7 +125,7 @@ namespace CloudStorage
                         // These calls receive the header values saved at the start of the
                         // transfer, so headers changed during the chunked steps are put back on
                         // exit.
-                        Owner.LX(HeaderBuilder.GetText());
+                        Owner.SetRequestContentType(HeaderBuilder.GetText());
                         Owner.SetOtherHeaders(ExtraHeaders.GetText());
                         Owner.LogRequestResponse = false;
                         Owner.ResetRequestState();
@@ -146,7 +146,7 @@ namespace CloudStorage
                     switch (step)
                     {
                         case StepStart:
-                            HeaderBuilder.Set(Owner.eV());
+                            HeaderBuilder.Set(Owner.GetRequestContentType());
                             ExtraHeaders.Set(Owner.GetOtherHeaders());
                             Owner.ClearLogs();
                             Owner.LogRequestResponse = true;
@@ -307,7 +307,7 @@ namespace CloudStorage
                                 RequestHeaders.AppendFormat("If-Match: %s\r\n", new object[] { Request.v() });
                             }
                             Owner.SetOtherHeaders(RequestHeaders.GetText());
-                            Owner.LX("application/json");
+                            Owner.SetRequestContentType("application/json");
                             if (Suspend(Owner.ListUploadedFragmentsAsync(DigestBuilder), 14, ref state, ref step)) return false;
                             break;
                         case 14:

@@ -50,8 +50,8 @@ namespace CloudStorage {
 		private void PrepareJsonBody() { K(); }
 		private void PrepareRequest() { K(); }
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
-		private void SetContentType(string value) { LX(value); }
-		private void SetRequestUrl(string url) { LW(url); }
+		private void SetContentType(string value) { SetRequestContentType(value); }
+		private void SetRequestUrl(string url) { SetTargetUrl(url); }
 		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
 		private void SetUploadFile(string path) { ((FormUploader)this).U(path); }
 		private void ResetResponse() { ClearResponse(); }

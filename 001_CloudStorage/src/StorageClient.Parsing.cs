@@ -174,7 +174,7 @@ namespace CloudStorage {
 		protected async Task CompleteRequestAsync(string requestPath, string requestBody)
 		{
 			this.skipQueryParameters = true;
-			this.LX("application/json");
+			this.SetRequestContentType("application/json");
 			await this.SendCommandAsync(requestPath, 2, requestBody);
 			this.ReadSessionInfo();
 		}
@@ -189,7 +189,7 @@ namespace CloudStorage {
 			this.CheckNotEmpty(this.sessionEndpointsStatus.GetText(), "ResumeURL must be set before attempting to retrieve list of already uploaded fragments.");
 			url.Set(this.sessionEndpointsStatus.GetText());
 			url.Append("/parts");
-			this.LX("");
+			this.SetRequestContentType("");
 			parts.Clear();
 			TextBuffer2 page = new TextBuffer2();
 			do

@@ -726,7 +726,7 @@ namespace CloudStorage
 			}
 			else if (authMechanism == 5) {
 				ig(6);
-				base.GB(userName.GetText());
+				base.SetAuthorizationValue(userName.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
@@ -741,7 +741,7 @@ namespace CloudStorage
 				else {
 					throw new ApiException(202, "Unknown AuthMechanism.");
 				}
-				base.ir(servicePrincipal.GetText());
+				base.SetUser(servicePrincipal.GetText());
 				base.@in(password.GetText());
 			}
 		}
@@ -810,7 +810,7 @@ namespace CloudStorage
 				BuildRequestUrl(url, requestUrl);
 				await J(StringUtil2.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 
-				base.LW(requestUrl.GetText());
+				base.SetTargetUrl(requestUrl.GetText());
 				SetBodyBytes(data, 0, length);
 				await SendWithRetryAsync(method, retry);
 			}

@@ -84,7 +84,7 @@ namespace CloudStorage {
             // 1 is the default size. FormatThumbnailSize has no case for it and writes it through
             // its default branch as "w64h64".
             thumbnailSize = 1;
-            this.LX("application/json");
+            this.SetRequestContentType("application/json");
             requestOptions.J();
             filePath.Clear();
             workBuffer.Clear();

@@ -45,7 +45,7 @@ namespace CloudStorage.Tests {
       try {
         var browser = new DriveBrowser(null, null);
         browser.SetBaseUrl("http://127.0.0.1:" + ((IPEndPoint)listener.LocalEndpoint).Port);
-        browser.GB("Bearer T0KEN");
+        browser.SetAuthorizationValue("Bearer T0KEN");
         await browser.DownloadFileAsync("a.txt");
 
         string lookup = requests.Take();
