@@ -282,7 +282,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       // Both values must be present before any request state is changed.
       jy(bucketName.GetText(), "The ApplicationKeyId property must be set before calling this method.");
       jy(bucketId.GetText(), "The ApplicationKey property must be set before calling this method.");
-      ig(0);
+      SelectAuthScheme(0);
 
       base.SetUser(bucketName.GetText());
       base.@in(bucketId.GetText());

@@ -586,7 +586,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // A formatting failure is ignored, so the message may hold only part of the text.
     try {
       message.Format("Server Error [%s]: ", new object[]{errorCode});
-      message.Append(this.LO(te()));
+      message.Append(this.LO(ReadStatusLine()));
     } catch (Exception) {
     }
 

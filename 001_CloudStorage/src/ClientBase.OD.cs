@@ -44,7 +44,7 @@ namespace CloudStorage {
 		public void SetBodyBytes(byte[] data, int offset, int count) {
 			byte[] body = new byte[count];
 			Buffer.BlockCopy(data, offset, body, 0, count);
-			LF(body);
+			SetPostData(body);
 		}
 	}
 

@@ -41,7 +41,7 @@ namespace CloudStorage {
 		public virtual Task ConnectAsync() { return AuthorizeAsync(); }
 		/// <summary>Keeps the last response body in a chunk of a ranged download.</summary>
 		protected internal virtual Task DownloadAsync(ByteBuffer2 chunk, long rangeEnd) {
-			chunk.Load(tb());
+			chunk.Load(GetResponseBytes());
 			return Task.FromResult(0);
 		}
 		public virtual new string GetAuthorizationValue() { return base.GetAuthorizationValue(); }
@@ -111,7 +111,7 @@ namespace CloudStorage {
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
 			SetTargetUrl(url);
-			LF(body);
+			SetPostData(body);
 			await SendWithRetryAsync(method, retry);
 		}
 		protected internal virtual Task WriteChunkAsync(ByteBuffer2 chunk, long offset) { return WriteBytesAsync(GetRequestUrl(), 5, chunk.GetBytes(), chunk.GetLength(), true); }
@@ -200,7 +200,7 @@ namespace CloudStorage {
 			byte[] body = new byte[length];
 			Buffer.BlockCopy(data, 0, body, 0, length);
 			SetTargetUrl(command);
-			LF(body);
+			SetPostData(body);
 			await SendWithRetryAsync(expectedCode, flag);
 		}
 		/// <summary>An error response: the service's error header first (CheckServerError), then the XML Code and Message.</summary>

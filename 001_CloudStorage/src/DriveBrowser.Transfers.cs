@@ -34,7 +34,7 @@ namespace CloudStorage {
                 TextBuffer2 metadataBuffer = new TextBuffer2();
                 // The content type, extra headers and chunk index are saved here and restored in
                 // the finally block, so a failed upload leaves the client's settings unchanged.
-                int chunkIndex = tX();
+                int chunkIndex = GetRedirectLimit();
                 try {
                     contentType.Set(GetRequestContentType());
                     metadataBuffer.Set(GetOtherHeaders());
@@ -59,7 +59,7 @@ namespace CloudStorage {
                         await CreateUploadSessionAsync(Item, IsNewUpload);
                         SetRequestContentType("application/octet-stream");
                         if (AutoCloseFlag) {
-                            iS(0);
+                            SetRedirectLimit(0);
                             await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                         }
                         else
@@ -67,7 +67,7 @@ namespace CloudStorage {
                     }
                     else {
                         SetRequestContentType("application/octet-stream");
-                        iS(0);
+                        SetRedirectLimit(0);
                         await TransferFileAsync(byteCount, chunk, tempFile.GetText());
                     }
                 }
@@ -77,7 +77,7 @@ namespace CloudStorage {
                         DeleteFileQuietly(tempFile.GetText());
                     SetRequestContentType(contentType.GetText());
                     SetOtherHeaders(metadataBuffer.GetText());
-                    iS(chunkIndex);
+                    SetRedirectLimit(chunkIndex);
                     LogRequestResponse = false;
                     ResetRequestState();
                 }
@@ -180,7 +180,7 @@ namespace CloudStorage {
             // resume point unchanged.
             StartByte = TargetOffset;
             TextBuffer2 responseBuffer = new TextBuffer2();
-            responseBuffer.Set(te());
+            responseBuffer.Set(ReadStatusLine());
             if (responseBuffer.Contains("202"))
                 Ix();
         }

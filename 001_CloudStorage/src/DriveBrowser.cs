@@ -67,7 +67,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
       maxResultsValue = -1;
       renameOnConflict = false;
       SetRequestContentType("application/json");
-      iS(1);
+      SetRedirectLimit(1);
       driveIdValue.Clear();
       conflictBehavior.Clear();
       driveNameValue.Clear();

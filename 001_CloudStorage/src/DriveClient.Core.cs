@@ -55,7 +55,7 @@ namespace CloudStorage {
             range = new TextBuffer2();
             TextBuffer2 status;
             status = new TextBuffer2();
-            status.Set(te());
+            status.Set(ReadStatusLine());
             if (status.IndexOf("308") > 0) {
                 range.Set(cW("Range"));
                 if (range.Length() > 0) {

@@ -246,13 +246,13 @@ namespace CloudStorage
 
 			// The chunk size and request path are saved because the status probe overwrites both;
 			// the finally block restores them.
-			savedChunkSize = tX();
+			savedChunkSize = GetRedirectLimit();
 			path = new TextBuffer2();
 			TextBuffer2 entityPart = new TextBuffer2();
 			path.Set(base.GetOtherHeaders());
 			entityPart.Append("Content-Length: 0\r\n");
 			entityPart.Append("Content-Range: bytes */*\r\n");
-			iS(0);
+			SetRedirectLimit(0);
 			base.SetOtherHeaders(entityPart.GetText());
 
 			try
@@ -274,7 +274,7 @@ namespace CloudStorage
 			}
 			finally
 			{
-				iS(savedChunkSize);
+				SetRedirectLimit(savedChunkSize);
 				base.SetOtherHeaders(path.GetText());
 				checkingUploadStatus = false;
 			}

@@ -86,8 +86,8 @@ namespace CloudStorage {
 		private void GE() { ResetRequest(); }
 		private string cW(string name) { return GetHeaderValue(name); }
 		private string GetResponseHeader(string name) { return GetHeaderValue(name); }
-		private int GetRetryLimit() { return tX(); }
-		private void SetRetryLimit(int value) { iS(value); }
+		private int GetRetryLimit() { return GetRedirectLimit(); }
+		private void SetRetryLimit(int value) { SetRedirectLimit(value); }
 		/// <summary>The name the upload's chunks are reported under (the file's title).</summary>
 		private string GetResourceName() { return resourceName.GetText(); }
 		private void SetResourceName(string value) { resourceName.Set(value); }

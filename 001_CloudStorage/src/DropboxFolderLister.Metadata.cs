@@ -152,7 +152,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
 
     TextBuffer2 savedHeader = new TextBuffer2();
     TextBuffer2 savedMetadata = new TextBuffer2();
-    int savedSetting = tX();
+    int savedSetting = GetRedirectLimit();
     // Header, metadata and the iS setting are saved first so the finally block can restore them
     // even when the upload throws.
     try {
@@ -165,7 +165,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       // Session uploads send the chunks, then commit with upload_session/finish. The session state
       // is cleared only after the commit succeeds.
       if (size > 0 && AutoCloseFlag) {
-        iS(0);
+        SetRedirectLimit(0);
         await TransferFileAsync(size, content, tempFile.GetText());
         await CommitUploadSessionAsync(sourcePath, targetPath, size, arg);
         AddHeader("arg", arg.GetText());
@@ -181,7 +181,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       if (isTempFile) DeleteFileQuietly(tempFile.GetText());
       SetRequestContentType(savedHeader.GetText());
       SetOtherHeaders(savedMetadata.GetText());
-      iS(savedSetting);
+      SetRedirectLimit(savedSetting);
       LogRequestResponse = false;
       ResetRequestState();
     }

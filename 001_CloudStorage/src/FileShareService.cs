@@ -1086,7 +1086,7 @@ namespace CloudStorage {
 	error = new TextBuffer2();
 	try {
 		error.Format("Server Error [%s]: ", value);
-		error.Append(LO(te()));
+		error.Append(LO(ReadStatusLine()));
 	}
 	catch (Exception) {
 	}

@@ -60,7 +60,7 @@ namespace CloudStorage
 			secretKey.Clear();
 			SetRegion("us-east-1");
 			mB(64000);
-			iS(1);
+			SetRedirectLimit(1);
 			ConfigureSigner();
 		}
 
@@ -401,7 +401,7 @@ namespace CloudStorage
 			{
 				if (request.IsQuery())
 				{
-					result = te() + "\r\n" + tL() + "\r\n" + StringUtil2.RawString(tb());
+					result = ReadStatusLine() + "\r\n" + tL() + "\r\n" + StringUtil2.RawString(GetResponseBytes());
 				}
 				else
 				{
@@ -1399,7 +1399,7 @@ namespace CloudStorage
 			}
 			// The payload hash is taken over the final body, after any data upload or JSON text is
 			// written.
-			LF(StringUtil2.RawBytes(body.GetText()));
+			SetPostData(StringUtil2.RawBytes(body.GetText()));
 			SignatureBuilder.S(body, payloadHash);
 			if (operation == 8 || operation == 19)
 			{
@@ -1617,7 +1617,7 @@ namespace CloudStorage
 		}
 		private void ReadResponseText(TextBuffer2 text)
 		{
-			text.AppendBytes(tb());
+			text.AppendBytes(GetResponseBytes());
 		}
 		private void GetRegionFromUrl(string address, TextBuffer2 result)
 		{
@@ -1786,7 +1786,7 @@ namespace CloudStorage
 			{
 				TextBuffer2 body = new TextBuffer2();
 				TextBuffer2 message = new TextBuffer2();
-				body.AppendBytes(tb());
+				body.AppendBytes(GetResponseBytes());
 				if (body.Length() > 0)
 				{
 					isJson = IsJsonResponse();
@@ -1828,11 +1828,11 @@ namespace CloudStorage
 				isJson = IsJsonResponse();
 				if (isJson)
 				{
-					await jsonReader.ParseAsync(StringUtil2.RawString(tb()));
+					await jsonReader.ParseAsync(StringUtil2.RawString(GetResponseBytes()));
 				}
 				else if (IsXmlResponse())
 				{
-					await xmlParser.jM(StringUtil2.RawString(tb()));
+					await xmlParser.jM(StringUtil2.RawString(GetResponseBytes()));
 				}
 			}
 		}

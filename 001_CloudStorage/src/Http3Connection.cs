@@ -212,7 +212,7 @@ namespace CloudStorage
             {
                 try
                 {
-                    sender.pp("Sending Body", "Info");
+                    sender.WriteVerbose("Sending Body", "Info");
                     // Body data is sent in chunks of up to 5 MiB. The loop takes a short read as
                     // the end of the body and sends that chunk with FIN. A body whose length is an
                     // exact multiple of the chunk size ends with an empty DATA frame carrying FIN.
@@ -221,7 +221,7 @@ namespace CloudStorage
                     bool finished = false;
                     while ((length = await body.ReadBytesAsync(chunk, 0, chunk.Length)) > 0) {
                         if (sender.y() >= 3) {
-                            sender.pJ(StringUtil2.RawString(StringUtil2.Encode(8, chunk, 0, length, true)), "RequestBody");
+                            sender.WriteDebug(StringUtil2.RawString(StringUtil2.Encode(8, chunk, 0, length, true)), "RequestBody");
                         }
                         var dataFrame = new DataFrame();
                         // A full chunk is sent as it is. A short chunk is first copied down to its
@@ -255,7 +255,7 @@ namespace CloudStorage
                     {
                     }
                 }
-                sender.pp("Finished sending body", "Info");
+                sender.WriteVerbose("Finished sending body", "Info");
             }
         }
 

@@ -161,13 +161,13 @@ header.Append("; ").Append(iK(cookieIndex).ToString());
 header.Append("\r\n");
 }
 Lg(header);
-bool hasBody = (fqk != null && fqk.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
+bool hasBody = (postData != null && postData.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
 // Methods 2 and 5 always get body headers, even with no body, so servers see a length.
 if (hasBody || foi == 2 || foi == 5)
     {
 if (foi != 1 && foi != 3 && foi != 6)
     {
-if (Y())
+if (HasRequestBody())
     {
 if (fql.Length > 0)
     header.Append(String.Concat("Content-Type: ", fql, "\r\n"));
@@ -175,7 +175,7 @@ if (! fos)
     {
 if (!fra.J())
     {
-header.Append(String.Concat("Content-Length: ", (fqk.Length + D()).ToString(), "\r\n"));
+header.Append(String.Concat("Content-Length: ", (postData.Length + GetUploadLength()).ToString(), "\r\n"));
 }
 else
     {

@@ -31,7 +31,7 @@ namespace CloudStorage {
 		private string h = "";
 		private string eI = "";
 		private string frm = "";
-		private byte[] fqk = new byte[0];
+		private byte[] postData = new byte[0];
 		private bool fov;
 		private bool frb;
 		private int frc = 20;
@@ -150,7 +150,7 @@ namespace CloudStorage {
 		private string AttachedFile { get { return base.k; } }
 		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
 		private TransferCounter[] TransferStats { get { return ggv; } }
-		private byte[] PostData { get { return fqk; } }
+		private byte[] PostData { get { return postData; } }
 		private ByteBuffer3 UploadSink { get { return RequestStream; } }
 		private bool FireEmptyTransfers { get { return trackProgress; } }
 		private string StatusLine { get { return Cookies; } set { Cookies = value; } }
@@ -219,25 +219,25 @@ namespace CloudStorage {
 		private byte[] eS() { return GetResponseBody(); }
 		protected internal string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
-		protected internal void ig(int scheme) { SetAuthScheme(scheme); }
+		protected internal void SelectAuthScheme(int scheme) { SetAuthScheme(scheme); }
 		protected internal void SetAuthorizationValue(string value) { SetAuthorization(value); }
 		protected internal string GetAuthorizationValue() { return GetAuthorization(); }
 		protected internal string er() { return GetUserAgent(); }
 		protected internal void id(string value) { SetUserAgent(value); }
 		private bool AQ() { return GetKeepAlive(); }
 		private void AA(bool value) { SetKeepAlive(value); }
-		protected internal int tX() { return GetMaxRedirects(); }
-		protected internal void iS(int value) { SetMaxRedirects(value); }
+		protected internal int GetRedirectLimit() { return GetMaxRedirects(); }
+		protected internal void SetRedirectLimit(int value) { SetMaxRedirects(value); }
 		protected internal int y() { return GetLogLevel(); }
 		protected internal void y(int level) { SetLogLevel(level); }
-		protected internal string te() { return GetStatusLine(); }
+		protected internal string ReadStatusLine() { return GetStatusLine(); }
 		protected internal string tL() { return GetEncodedBody(); }
-		protected internal byte[] tb() { return GetRawBody(); }
+		protected internal byte[] GetResponseBytes() { return GetRawBody(); }
 		protected internal string em() { return GetCookieHeader(); }
 		protected internal void Lz(bool enabled) { EnableCookies(enabled); }
-		protected internal void iT(string message) { LogInfo(message); }
-		protected internal void pp(string message, string category) { LogVerbose(message, category); }
-		protected internal void pJ(string message, string category) { LogAt(3, message, category); }
+		protected internal void WriteInfo(string message) { LogInfo(message); }
+		protected internal void WriteVerbose(string message, string category) { LogVerbose(message, category); }
+		protected internal void WriteDebug(string message, string category) { LogAt(3, message, category); }
 		private void LogDetail(string message, string category) { LogAt(3, message, category); }
 		private void ConfigureRequest(System.Net.HttpWebRequest request) { ConfigureCertCallback(request); }
 		private void CheckRequestState(System.Net.HttpWebRequest request) { AbortIfRequested(request); }
@@ -298,12 +298,12 @@ namespace CloudStorage {
 		private void OnParseError(ApiException error) { SetPendingError(error); }
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
-		protected internal bool Y() {
-			return fqk.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
+		protected internal bool HasRequestBody() {
+			return postData.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
 		}
 
 		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
-		private long D() {
+		private long GetUploadLength() {
 			if (ggq != null) return ggq.uB();
 			if (!StringUtil2.IsNullOrEmpty(base.k)) {
 				try {
@@ -349,9 +349,9 @@ namespace CloudStorage {
 		protected internal Task<string> SendRequestAsync(CommandRequest request) { return HttpOptionAsync(request); }
 
 		/// <summary>Runs an action: 1 GET, 2 POST, 3 HEAD, 5 PUT, 6 DELETE; 0 and 4 are the subclass's actions.</summary>
-		protected internal Task LY(int action) { return ResetStateAsync(action); }
+		protected internal Task RunActionAsync(int action) { return ResetStateAsync(action); }
 		/// <summary>The post data of the next request.</summary>
-		protected internal void LF(byte[] data) { fqk = data ?? new byte[0]; }
+		protected internal void SetPostData(byte[] data) { postData = data ?? new byte[0]; }
 		/// <summary>The Content-Type of the next request's body.</summary>
 		protected internal void SetRequestContentType(string value) { contentType2 = value ?? ""; }
 		/// <summary>The URL of the next request.</summary>

@@ -95,7 +95,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("TransferredData") && v.IsQuery())
 			{
-				return StringUtil2.GetUtf8String(this.tb());
+				return StringUtil2.GetUtf8String(this.GetResponseBytes());
 			}
 			else if (v.Matches("ResetTransferredData") && v.IsQuery())
 			{
@@ -108,7 +108,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("StatusLine") && v.IsQuery())
 			{
-				return this.te();
+				return this.ReadStatusLine();
 			}
 			else if (v.Matches("TransferredRequest"))
 			{
@@ -363,9 +363,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.tX().ToString();
+					 return this.GetRedirectLimit().ToString();
 				}
-				this.iS(v.GetInt());
+				this.SetRedirectLimit(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("MaxRedirectAttempts"))
@@ -442,7 +442,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("KerberosToken") && !v.IsQuery())
 			{
-				this.ig(2);
+				this.SelectAuthScheme(2);
 				this.SetAuthorizationValue("Negotiate " + v.GetValue());
 				return "";
 			}

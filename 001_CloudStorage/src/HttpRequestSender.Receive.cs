@@ -14,7 +14,7 @@ namespace CloudStorage
         string HeaderValue = (string)((ObjectList2)Input)[1];
         byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
         fqs.PutAll(HeaderBytes).Put(CharsetHolder.awe);
-        if (frn >= 3) { pJ(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
+        if (frn >= 3) { WriteDebug(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
         HeaderName = null;
         HeaderValue = null;
@@ -22,7 +22,7 @@ namespace CloudStorage
       }
       else if (Phase == 1)
       {
-        pp("Response: " + fpn, "Info");
+        WriteVerbose("Response: " + fpn, "Info");
         int StatusCode = int.Parse(LM(fpn).Trim());
         // fpr is set for 401 or 407 unless fov is set. While it is set, progress events are not
         // raised for body bytes.
@@ -85,7 +85,7 @@ namespace CloudStorage
           }
           if (frn >= 3)
           {
-            pJ(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
+            WriteDebug(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
           }
           fon = fon + BodyLength;
           // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
@@ -141,8 +141,8 @@ namespace CloudStorage
       else if (Phase == 3)
       {
         foj = 4;
-        pp("Response Received", "Info");
-        iT("Response:" + fpn + ", " + tb().Length + " Bytes Transferred");
+        WriteVerbose("Response Received", "Info");
+        WriteInfo("Response:" + fpn + ", " + GetResponseBytes().Length + " Bytes Transferred");
         FireEndTransfer(1);
       }
     }
@@ -171,7 +171,7 @@ namespace CloudStorage
               string HeaderName = HeaderParser.q(Line);
               string HeaderValue = HeaderParser.I(Line);
 
-              pJ(Line, "ResponseHeaders");
+              WriteDebug(Line, "ResponseHeaders");
               K(HeaderName, HeaderValue);
               Line = null;
               HeaderName = null;
@@ -265,7 +265,7 @@ namespace CloudStorage
                   string ChunkLine = StringUtil2.RawText(Buffer, 0, BytesRead).Trim();
                   if (frn >= 3)
                   {
-                    pJ(ChunkLine, "ResponseBody");
+                    WriteDebug(ChunkLine, "ResponseBody");
                   }
                   // Removed chunk-extension for RFC 7230
                   int Retries = ChunkLine.IndexOf(";", StringComparison.Ordinal);
@@ -319,7 +319,7 @@ namespace CloudStorage
                 string HeaderLine = StringUtil2.RawText(Buffer, 0, BytesRead);
                 string HeaderKey = HeaderParser.q(HeaderLine);
                 string HeaderText = HeaderParser.I(HeaderLine);
-                pJ("Header: " + HeaderLine, "ResponseHeaders");
+                WriteDebug("Header: " + HeaderLine, "ResponseHeaders");
                 if (fpe.Length == 0)
                 {
                   pC(HeaderKey, HeaderText);
@@ -389,7 +389,7 @@ namespace CloudStorage
                 Q = Q + Buffer.Length;
                 if (frn >= 3)
                 {
-                  pJ(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
+                  WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
                 if (fol == 1)
                 {
@@ -441,7 +441,7 @@ namespace CloudStorage
                 Q = Q + BytesRead;
                 if (frn >= 3)
                 {
-                  pJ(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
+                  WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
               }
               await r();

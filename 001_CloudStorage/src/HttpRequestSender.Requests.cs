@@ -37,7 +37,7 @@ namespace CloudStorage
 					}
 					try
 					{
-						await fra.C(fqk, body);
+						await fra.C(postData, body);
 					}
 					finally
 					{
@@ -181,8 +181,8 @@ namespace CloudStorage
 			{
 				throw new ApiException(143, "Busy performing other action.");
 			}
-			pp("URL: " + ew(), "Info");
-			pJ("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
+			WriteVerbose("URL: " + ew(), "Info");
+			WriteDebug("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
 			foi = method;
 			int retries = frc;
 			bool keepAlive = false;
@@ -353,7 +353,7 @@ namespace CloudStorage
 					fpg = "";
 					if (fpf.Length != 0 || acceptHeader.Length != 0)
 					{
-						if (trace) pp("AuthScheme: Basic", "Info");
+						if (trace) WriteVerbose("AuthScheme: Basic", "Info");
 						fpg = "Basic " + StringUtil2.EncodeAs(1, fpf + ":" + acceptHeader);
 					}
 					break;
@@ -363,7 +363,7 @@ namespace CloudStorage
 					// or fqc.
 					if ((fpf.Length != 0 || acceptHeader.Length != 0) && (fpu.Length > 0 || fqc))
 					{
-						if (trace) pp("AuthScheme: Digest", "Info");
+						if (trace) WriteVerbose("AuthScheme: Digest", "Info");
 						fqd.K(fpf, acceptHeader);
 						fqd.g(fqo, eh(), eS());
 						fpg = fqd.C();
@@ -374,16 +374,16 @@ namespace CloudStorage
 					// NTLM runs only on a server challenge, or when fpy is set and fpx is empty.
 					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
 					{
-						if (trace) pp("AuthScheme: NTLM", "Info");
+						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
 						fpg = fpw + " " + D(fpw, fpf, acceptHeader, foy, fpx);
-						if (trace) pp(((ChatSession)this).S(), "Info");
+						if (trace) WriteVerbose(((ChatSession)this).S(), "Info");
 					}
 					break;
 				case 5:
 					fpg = "";
 					if (fpy || fpu.Length > 0)
 					{
-						if (trace) pp("AuthScheme: Negotiate", "Info");
+						if (trace) WriteVerbose("AuthScheme: Negotiate", "Info");
 						string spn = ((ChatSession)this).eG();
 						// Falls back to "HTTP/" plus foy when eG gives no SPN.
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
@@ -412,7 +412,7 @@ namespace CloudStorage
 						else
 						{
 							fpg = D("Negotiate", fpf, acceptHeader, spn, fpx);
-							if (trace) pp(((ChatSession)this).S(), "Info");
+							if (trace) WriteVerbose(((ChatSession)this).S(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.
@@ -424,7 +424,7 @@ namespace CloudStorage
 			if (trace)
 			{
 				string header = dL(fpg);
-				pp("Authorization: " + header, "Info");
+				WriteVerbose("Authorization: " + header, "Info");
 			}
 		}
 	}

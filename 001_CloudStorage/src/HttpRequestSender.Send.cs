@@ -21,7 +21,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				iT("Already Connected. Sending Request: " + url + " (HTTP " + fpo + ") to " + ew());
+				WriteInfo("Already Connected. Sending Request: " + url + " (HTTP " + fpo + ") to " + ew());
 			}
 
 			if (fqn.Length > 0)
@@ -34,7 +34,7 @@ namespace CloudStorage
 			if (!Am())
 			{
 				await fqg.l();
-				pJ("Remote Host IP: " + fqg.M(), "Info");
+				WriteDebug("Remote Host IP: " + fqg.M(), "Info");
 			}
 
 			bool uploading = false;
@@ -43,11 +43,11 @@ namespace CloudStorage
 			try
 			{
 				long uploadSize = 0L;
-				if (includeBody && Y())
+				if (includeBody && HasRequestBody())
 				{
 					// Upload size is D() plus the post data length. Example: D() = 1000 and fqk of
 					// 24 bytes gives 1024.
-					uploadSize = D() + fqk.Length;
+					uploadSize = GetUploadLength() + postData.Length;
 				}
 
 				ObjectList2 headers = await fqg.x(fox, url, frb ? fow : foz);
@@ -62,11 +62,11 @@ namespace CloudStorage
 				}
 
 				c = awn.Encode(headerText);
-				pJ("Sending Headers", "Info");
+				WriteDebug("Sending Headers", "Info");
 				if (frn >= 3)
 				{
 					headerText = dL(headerText);
-					pJ(headerText, "RequestHeaders");
+					WriteDebug(headerText, "RequestHeaders");
 				}
 
 				// A chunked upload from ggq counts as uploading even when no size is known.
@@ -76,14 +76,14 @@ namespace CloudStorage
 				await fqg.I(requestId, headers, !uploading);
 				if (uploading)
 				{
-					pp("Upload Size: " + uploadSize, "Info");
+					WriteVerbose("Upload Size: " + uploadSize, "Info");
 					ggv[0].J = uploadSize;
 					ggu = 0L;
 					if (fpe.Length == 0 || fou) FireStartTransfer(0);
-					if (fqk.Length > 0)
+					if (postData.Length > 0)
 					{
-						pp("Preparing PostData", "Info");
-						await fqg.M(requestId, new BufferInputStream(fqk), true);
+						WriteVerbose("Preparing PostData", "Info");
+						await fqg.M(requestId, new BufferInputStream(postData), true);
 					}
 
 					if (ggq != null)
@@ -110,7 +110,7 @@ namespace CloudStorage
 				}
 				else { if (fou) FireStartTransfer(0); }
 
-				pp("Request Sent", "Info");
+				WriteVerbose("Request Sent", "Info");
 				await oh(true);
 				// Keeps reading until foj reaches 4 or the connection drops.
 				while (Am() && foj != 4)
@@ -151,14 +151,14 @@ namespace CloudStorage
 				// Chunk size comes from frd only in chunked mode with a positive frd. Otherwise it
 				// is 8192 bytes.
 				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
-				pp("Sending Body", "Info");
+				WriteVerbose("Sending Body", "Info");
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
 					if (fos)
 					{
 						if (frn >= 3)
 						{
-							pJ(StringUtil2.HexOf(count) + "\r\n", "RequestBody");
+							WriteDebug(StringUtil2.HexOf(count) + "\r\n", "RequestBody");
 						}
 
 						// Each chunk is its size line, then the data, then a line break.
@@ -167,7 +167,7 @@ namespace CloudStorage
 
 					if (frn >= 3)
 					{
-						pJ(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
+						WriteDebug(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
 					}
 
 					await ((ChatSession)this).J(buffer, 0, count, 2);
@@ -175,7 +175,7 @@ namespace CloudStorage
 					{
 						if (frn >= 3)
 						{
-							pJ("\r\n", "RequestBody");
+							WriteDebug("\r\n", "RequestBody");
 						}
 
 						await d(CharsetHolder.awe, 1);
@@ -208,7 +208,7 @@ namespace CloudStorage
 		{
 			try
 			{
-				pp("Sending Body", "Info");
+				WriteVerbose("Sending Body", "Info");
 				int count = 0;
 				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
 				byte[] buffer = new byte[fqf.C()];
@@ -216,7 +216,7 @@ namespace CloudStorage
 				{
 					if (frn >= 3)
 					{
-						pJ(StringUtil2.RawString(StringUtil2.Encode(8, buffer, 0, count, true)), "RequestBody");
+						WriteDebug(StringUtil2.RawString(StringUtil2.Encode(8, buffer, 0, count, true)), "RequestBody");
 					}
 
 					await fqf.H(buffer, 0, count, false);
@@ -251,14 +251,14 @@ namespace CloudStorage
 				await v(true, 0L);
 				while (Am() && foj == 0)
 				{
-					pp("Response Received", "Info");
+					WriteVerbose("Response Received", "Info");
 					fpn = await I(0, ew());
 					try
 					{
 						string statusCode = LM(fpn);
 						string reason = LO(fpn);
 						R(tQ(), int.Parse(statusCode.Trim()), reason);
-						pp("Status Line: " + fpn, "Info");
+						WriteVerbose("Status Line: " + fpn, "Info");
 					}
 					catch (Exception)
 					{
@@ -315,8 +315,8 @@ namespace CloudStorage
 					}
 				}
 
-				pp("Transfer Complete", "Info");
-				iT("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
+				WriteVerbose("Transfer Complete", "Info");
+				WriteInfo("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
 				// pendingError is raised only when VH accepts the status line.
 				if (pendingError != null && StringUtil2.IsNullOrEmpty(fpn))
 				{

@@ -58,7 +58,7 @@ internal partial class HttpRequestSender : FormUploader
             }
             else
             {
-                Owner.iT("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.fpo + ") to " + Owner.ew());
+                Owner.WriteInfo("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.fpo + ") to " + Owner.ew());
             }
 
             // A nonempty fqn overrides the value passed in.
@@ -75,7 +75,7 @@ internal partial class HttpRequestSender : FormUploader
             if (!Owner.Am())
             {
                 await Owner.p();
-                Owner.pJ("Remote Host IP: " + Owner.tu(), "Info");
+                Owner.WriteDebug("Remote Host IP: " + Owner.tu(), "Info");
             }
 
             CachedText = await Owner.LE(Method);
@@ -84,11 +84,11 @@ internal partial class HttpRequestSender : FormUploader
             // The header text is encoded before any logging change, so the bytes sent are always
             // the unaltered headers.
             Owner.c = Owner.awn.Encode(ResponseText);
-            Owner.pJ("Sending Headers", "Info");
+            Owner.WriteDebug("Sending Headers", "Info");
             if (Owner.frn >= 3)
             {
                 ResponseText = Owner.dL(ResponseText);
-                Owner.pJ(ResponseText, "RequestHeaders");
+                Owner.WriteDebug(ResponseText, "RequestHeaders");
             }
 
             PendingException = null;
@@ -100,7 +100,7 @@ internal partial class HttpRequestSender : FormUploader
                 // When compression is active the chunk count from eQ is used as the upload size;
                 // otherwise the size is D() plus the post data length, for example 1000 + 24 gives
                 // 1024.
-                if (HasBody && Owner.Y())
+                if (HasBody && Owner.HasRequestBody())
                 {
                     if (Owner.fra.J())
                     {
@@ -109,7 +109,7 @@ internal partial class HttpRequestSender : FormUploader
                     }
                     else
                     {
-                        BytesSent = Owner.D() + Owner.fqk.Length;
+                        BytesSent = Owner.GetUploadLength() + Owner.postData.Length;
                     }
                 }
 
@@ -118,7 +118,7 @@ internal partial class HttpRequestSender : FormUploader
                 // case.
                 if (BytesSent > 0 || (Owner.fos && ResponseText.Contains("Transfer-Encoding: chunked")))
                 {
-                    Owner.pp("Upload Size: "  + BytesSent, "Info");
+                    Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
                     Owner.ggv [0].J = BytesSent;
                     Owner.ggu = 0;
                     // Transfer events fire only when fpe is empty, unless fou forces them.
@@ -135,10 +135,10 @@ internal partial class HttpRequestSender : FormUploader
                     }
                     else
                     {
-                        if (Owner.fqk.Length > 0)
+                        if (Owner.postData.Length > 0)
                         {
-                            Owner.pp("Preparing PostData", "Info");
-                            await Owner.D(new BufferInputStream(Owner.fqk), "PostData", true);
+                            Owner.WriteVerbose("Preparing PostData", "Info");
+                            await Owner.D(new BufferInputStream(Owner.postData), "PostData", true);
                         }
 
                         if (Owner.ggq != null)
@@ -166,7 +166,7 @@ internal partial class HttpRequestSender : FormUploader
                     if (Owner.fos)
                     {
                         await ((FormUploader)Owner).p("0\r\n\r\n", 1);
-                        Owner.pp("Sending Chunk: 0\r\n\r\n", "Info");
+                        Owner.WriteVerbose("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
                     if (Owner.fpe.Length == 0 || Owner.fou)
@@ -183,7 +183,7 @@ internal partial class HttpRequestSender : FormUploader
                     }
                 }
 
-                Owner.pp("Request Sent", "Info");
+                Owner.WriteVerbose("Request Sent", "Info");
             }
             catch (Exception caught_e) {Failure = caught_e;PendingException = Failure;}
             finally
@@ -253,7 +253,7 @@ internal partial class HttpRequestSender : FormUploader
             }
             else
             {
-                owner.iT("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.fpo + ") to " + owner.ew());
+                owner.WriteInfo("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.fpo + ") to " + owner.ew());
             }
 
             if (owner.fqn.Length > 0) { requestUrl = owner.fqn; }
@@ -264,7 +264,7 @@ internal partial class HttpRequestSender : FormUploader
                 try
                 {
                     await owner.p();
-                    owner.pJ("Remote Host IP: " + owner.tu(), "Info");
+                    owner.WriteDebug("Remote Host IP: " + owner.tu(), "Info");
                     if (owner.foo) owner.fqf.mk();
                 }
                 finally
@@ -280,7 +280,7 @@ internal partial class HttpRequestSender : FormUploader
             // "h2" exactly.
             if (((ChatSession)owner).b().Length > 0)
             {
-                owner.pp("Received ALPN: " + ((ChatSession)owner).b(), "Info");
+                owner.WriteVerbose("Received ALPN: " + ((ChatSession)owner).b(), "Info");
                 protocols = StringUtil2.Split(((ChatSession)owner).b(), ",");
                 index = 0;
                 for (; index < protocols.Length ; index++)
@@ -328,9 +328,9 @@ internal partial class HttpRequestSender : FormUploader
 
                 if (owner.fos) owner.@or(true);
                 uploadSize = 0;
-                if (hasBody && owner.Y())
+                if (hasBody && owner.HasRequestBody())
                 {
-                    uploadSize = owner.D() + owner.fqk.Length;
+                    uploadSize = owner.GetUploadLength() + owner.postData.Length;
                 }
 
                 responseStream = await owner.Lr(requestUrl);
@@ -343,7 +343,7 @@ internal partial class HttpRequestSender : FormUploader
                 uploadPending = uploadSize > 0 || (owner.fos && owner.ggq != null);
                 if (uploadPending)
                 {
-                    owner.pp("Upload Size: "  + uploadSize, "Info");
+                    owner.WriteVerbose("Upload Size: "  + uploadSize, "Info");
                     owner.ggv [0].J = uploadSize;
                     owner.ggu = 0;
                     if (owner.fpe.Length == 0 || owner.fou)
@@ -351,10 +351,10 @@ internal partial class HttpRequestSender : FormUploader
                         owner.FireStartTransfer(0);
                     }
 
-                    if (owner.fqk.Length > 0)
+                    if (owner.postData.Length > 0)
                     {
-                        owner.pp("Preparing PostData", "Info");
-                        await owner.W(new BufferInputStream(owner.fqk), "PostData", true);
+                        owner.WriteVerbose("Preparing PostData", "Info");
+                        await owner.W(new BufferInputStream(owner.postData), "PostData", true);
                     }
 
                     if (owner.ggq != null)
@@ -382,7 +382,7 @@ internal partial class HttpRequestSender : FormUploader
                     if (owner.fou) owner.FireStartTransfer(0);
                 }
 
-                owner.pp("Request Sent", "Info");
+                owner.WriteVerbose("Request Sent", "Info");
                 await owner.oh(true);
                 // Loops on k until the connection closes or foj reaches gbr.
                 while (owner.Am() && owner.foj != ResponsePhases.Complete)

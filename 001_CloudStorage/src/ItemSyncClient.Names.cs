@@ -92,7 +92,7 @@ namespace CloudStorage {
     private TextDecoder textEncoder { get { return awn; } }
     private JsonTextWriter jsonWriter { get { return RequestJson; } }
     private readonly JsonErrorReader jsonReader = new JsonErrorReader();
-    private void SetRequestBody(byte[] body) { LF(body); }
+    private void SetRequestBody(byte[] body) { SetPostData(body); }
     private void SetCustomMethod(string method) { iC(method); }
     private void ReadResponseBody(TextBuffer2 body) { ReadBodyText(body); }
     private string GetResponseContentType() { return GetHeaderValue("Content-Type"); }

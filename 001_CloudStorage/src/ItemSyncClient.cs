@@ -130,7 +130,7 @@ namespace CloudStorage
 			searchSkip = 0;
 			maxResults = -1;
 			fileSize = 0L;
-			iS(1);
+			SetRedirectLimit(1);
 			this.SetRequestContentType("application/json");
 			shareSettings.Clear();
 			permissionMessage.Clear();

@@ -8,14 +8,14 @@ namespace CloudStorage {
 			// A failed request is held instead of thrown right away, so that an error body such as
 			// {"error":...} can still be read and reported.
 			try {
-				this.LF(StringUtil2.GetBytes(RequestUrl));
+				this.SetPostData(StringUtil2.GetBytes(RequestUrl));
 				this.SetRequestContentType("application/x-www-form-urlencoded");
 				this.SetTargetUrl(RequestBody);
-				await this.LY(2);
+				await this.RunActionAsync(2);
 			} catch (ApiException CaughtError) {
 				PendingError = CaughtError;
 			}
-			ResponseText = this.awn.Decode(this.tb());
+			ResponseText = this.awn.Decode(this.GetResponseBytes());
 			// The held error is thrown at once only when there is no reply text to parse.
 			if (PendingError != null && string.IsNullOrEmpty(ResponseText)) throw PendingError;
 			this.responseFields.Clear();
@@ -122,7 +122,7 @@ namespace CloudStorage {
 			this.RaiseLaunchBrowser(AuthUrls, BrowserLaunchArgs);
 			this.AuthorizationUrl = AuthUrls[0];
 			if (!string.IsNullOrEmpty(BrowserLaunchArgs[0])) {
-				this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
+				this.WriteInfo("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 				OAuthClient.LaunchBrowser(BrowserLaunchArgs[0], this.AuthorizationUrl, true, this.CreateNoWindow);
 			}
 			if (this.webServer.M()) {
@@ -255,7 +255,7 @@ namespace CloudStorage {
 				this.RaiseLaunchBrowser(AuthUrls, BrowserArgs);
 				this.AuthorizationUrl = AuthUrls[0];
 				if (!string.IsNullOrEmpty(BrowserArgs[0])) {
-					this.iT("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
+					this.WriteInfo("Launching a browser with the authorization URL: " + this.AuthorizationUrl);
 					OAuthClient.LaunchBrowser(BrowserArgs[0], this.AuthorizationUrl, false, this.CreateNoWindow);
 				}
 				if (this.webServer.M()) {

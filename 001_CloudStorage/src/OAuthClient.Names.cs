@@ -168,7 +168,7 @@ namespace CloudStorage {
 
 		/// <summary>GetAuthorization: an access token from the cache, a refresh, or the grant of the client profile; the Authorization header value.</summary>
 		public async Task<string> GetAuthorizationAsync() {
-			await LY(0);
+			await RunActionAsync(0);
 			return GetAuthorization();
 		}
 

@@ -18,7 +18,7 @@ namespace CloudStorage {
         if (!lockFile.Y()) {
           try {
             if (lockFile.x()) {
-              iT("Locked file '" + filePath + "' successfully.");
+              WriteInfo("Locked file '" + filePath + "' successfully.");
               return;
             }
             // Only the first failure reason is kept, so the final exception reports the earliest
@@ -62,7 +62,7 @@ namespace CloudStorage {
         }
         try {
           if (lockFile.M()) {
-            iT("Unlocked file '" + filePath + "' successfully.");
+            WriteInfo("Unlocked file '" + filePath + "' successfully.");
             return;
           }
         } catch (Exception caughtError) {
@@ -108,7 +108,7 @@ namespace CloudStorage {
       cachedTokenValues.Clear();
       if (cacheFile.Length > 0) {
         bool needsRewrite = false;
-        iT("Reading OAuth token information from file '" + cacheFile + "'.");
+        WriteInfo("Reading OAuth token information from file '" + cacheFile + "'.");
         try {
           try {
             FileInfo fileHandle = new FileInfo(cacheFile);
@@ -143,7 +143,7 @@ namespace CloudStorage {
                 // Lines without exactly one key/value pair are logged and skipped instead of
                 // failing the whole load.
                 if (keyValue.Length != 2) {
-                  iT("Invalid OAuth cache file line '" + lines[lineIndex] + "', ignoring it.");
+                  WriteInfo("Invalid OAuth cache file line '" + lines[lineIndex] + "', ignoring it.");
                   continue;
                 }
                 if (keyValue[0].Equals("OauthGrantType")) {
@@ -204,10 +204,10 @@ namespace CloudStorage {
               }
               string oauthClient = CacheRecordHeader(int.Parse(grantType), clientId, clientSecret, authUrl, tokenUrl, scope);
               await K(oauthClient, accessToken, refreshToken, long.Parse(timestamp), long.Parse(expiresIn), false);
-              iT("Loaded OAuth cache file '" + cacheFile + "' successfully.");
+              WriteInfo("Loaded OAuth cache file '" + cacheFile + "' successfully.");
             }
             else {
-              iT("File '" + cacheFile + "' doesn't exist.");
+              WriteInfo("File '" + cacheFile + "' doesn't exist.");
             }
           } catch (Exception caughtError) {
             FireError(305, "Failed to read OAuth token information from file '" + cacheFile + "'. " + ApiException.ErrorMessage(caughtError));
@@ -227,7 +227,7 @@ namespace CloudStorage {
     protected async System.Threading.Tasks.Task WriteTokenFileAsync(string accountKey) {
       if (cacheFile.Length != 0) {
         bool flag = false;
-        iT("Writing OAuth token information to file '" + cacheFile + "'.");
+        WriteInfo("Writing OAuth token information to file '" + cacheFile + "'.");
         try {
           try {
             // IndexOf returns -1 for an unknown key, giving a negative index into hfd; the
@@ -286,7 +286,7 @@ namespace CloudStorage {
 
     public async System.Threading.Tasks.Task GetOAuthAuthorizationURL() {
       pE();
-      LF(CharsetHolder.awa);
+      SetPostData(CharsetHolder.awa);
       await DelegateToBaseDelayAsync(4);
     }
 
@@ -306,15 +306,15 @@ namespace CloudStorage {
       ApiException loginError = null;
       string responseText = null;
       try {
-        LF(CharsetHolder.awa);
+        SetPostData(CharsetHolder.awa);
         SetTargetUrl(TokenInfoUrl + "?access_token=" + ReadAccessToken());
-        await LY(1);
+        await RunActionAsync(1);
       } catch (ApiException caughtError) {
         loginError = caughtError;
       }
       // The body is read even after a failed request, because the server's error JSON supplies the
       // message thrown at the end.
-      responseText = awn.Decode(tb());
+      responseText = awn.Decode(GetResponseBytes());
       // When fD accepts the body, the original request error is rethrown without parsing.
       if (loginError != null && string.IsNullOrEmpty(responseText)) {
         throw loginError;

@@ -80,13 +80,13 @@ internal partial class OAuthClient: HttpRequestSender {
     // 90% mark; otherwise a full grant runs.
     if ((0 < refreshTokens[0].Length) && ((tokens[0].Length == 0) || (MonotonicClock.NowMilliseconds() >= timestamps[0] + lifetimes[0] * 1000 * 0.9))) {
       #pragma warning disable CS0618 // Type or member is obsolete
-      iT("Refreshing OAuth token.");
+      WriteInfo("Refreshing OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
       StoreRefreshToken(refreshTokens[0]);
     }
     else {
       #pragma warning disable CS0618 // Type or member is obsolete
-      iT("Getting OAuth token.");
+      WriteInfo("Getting OAuth token.");
       #pragma warning restore CS0618 // Type or member is obsolete
     }
 
@@ -97,7 +97,7 @@ internal partial class OAuthClient: HttpRequestSender {
     timestamps[0] = MonotonicClock.NowMilliseconds();
     lifetimes[0] = GetExpiresIn();
     #pragma warning disable CS0618 // Type or member is obsolete
-    iT(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
+    WriteInfo(TextBuffer2.Printf("OAuth token obtained. (timestamp=%lld, expire=%lld)", timestamps[0], lifetimes[0]));
     #pragma warning restore CS0618 // Type or member is obsolete
     // The record is saved before the in-memory copy is updated.
     await SaveTokenRecordAsync(ClientKey(), token, ReadRefreshToken(), timestamps[0], lifetimes[0], true);

@@ -172,7 +172,7 @@ namespace CloudStorage
 				responseBodies[0] = "Not Found";
 			}
 
-			iT("Redirecting to the embedded web server with the QueryString: " + query);
+			WriteInfo("Redirecting to the embedded web server with the QueryString: " + query);
 			this.RaiseReturnUrl(path, query, responseHeaders, responseBodies);
 			var response = responseHeaders[0];
 

@@ -151,7 +151,7 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task DelegateToBaseDelayAsync(int value)
         {
-            await base.LY(value);
+            await base.RunActionAsync(value);
         }
 
         private async System.Threading.Tasks.Task ForwardBaseCompleteAsync()
@@ -449,7 +449,7 @@ namespace CloudStorage {
                 // fields.
                 if ((this.AuthMethod == 1))
                 {
-                    this.ig(0);
+                    this.SelectAuthScheme(0);
                     this.SetUser(this.clientId);
                     this.@in(this.clientSecret);
                 }
@@ -518,7 +518,7 @@ namespace CloudStorage {
                 await this.uk();
                 this.SetAuthorizationValue(String.Concat("Bearer ", StringUtil2.EncodeString(3, this.currentAccessToken)));
                 this.SetTargetUrl("https://api.office.com/discovery/v2.0/me/services");
-                await this.LY(1);
+                await this.RunActionAsync(1);
             }
             catch (ApiException caughtError)
             {
@@ -532,7 +532,7 @@ namespace CloudStorage {
             }
 
             string json;
-            json = this.awn.Decode(this.tb());
+            json = this.awn.Decode(this.GetResponseBytes());
             // The held error is thrown straight away only when there is no response text to
             // inspect.
             if ((pendingError != null && string.IsNullOrEmpty(json) == true))

@@ -168,7 +168,7 @@ namespace CloudStorage {
             this.session.thumbnailFormat = 0;
             this.session.thumbnailSize = 0;
             this.session.SetRequestContentType("application/json");
-            this.session.iS(1);
+            this.session.SetRedirectLimit(1);
             this.session.pageMetadata.U();
             this.session.createLinkExpiration.Clear();
             this.session.createLinkPassword.Clear();

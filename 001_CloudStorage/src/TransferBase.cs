@@ -1208,7 +1208,7 @@ namespace CloudStorage {
     }
 
     protected internal void ReadBodyText(TextBuffer2 output) {
-      byte[] body = tb();
+      byte[] body = GetResponseBytes();
       if (ByteBuffer3.StartsWith(body, Utf8Bom)) output.Set(awn.Decode(body, Utf8Bom.Length, body.Length - Utf8Bom.Length));
       else output.Set(awn.Decode(body));
     }
@@ -1217,7 +1217,7 @@ namespace CloudStorage {
     }
 
     protected internal void ReadBodyBytes(ByteBuffer2 data) {
-      data.Load(tb());
+      data.Load(GetResponseBytes());
     }
 
     protected internal async System.Threading.Tasks.Task SendWithRetryAsync(int action, bool readBody) {
@@ -1231,7 +1231,7 @@ namespace CloudStorage {
           iC("MOVE");
           action = 5;
         }
-        await LY(action);
+        await RunActionAsync(action);
       }
       catch (ApiException ex) {
         error = ex;
@@ -1267,7 +1267,7 @@ namespace CloudStorage {
 
     private void WriteRawResponse(TextBuffer2 output) {
       if (!base.eG()) throw new ApiException(602, "You must set TransferredRequest to ON first.");
-      output.Append(te() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(tb()));
+      output.Append(ReadStatusLine() + "\r\n" + tL() + "\r\n" + StringUtil2.GetString(GetResponseBytes()));
     }
 
     protected internal string GetHeaderValue(string name) {

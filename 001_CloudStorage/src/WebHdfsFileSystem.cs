@@ -35,7 +35,7 @@ namespace CloudStorage
 			authMechanism = 0;
 			readLength = -1L;
 			recursiveDelete = true;
-			this.ig(3);
+			this.SelectAuthScheme(3);
 			createPermission.Clear();
 			this.contentSummary.C();
 			userName.Clear();
@@ -445,7 +445,7 @@ namespace CloudStorage
 				}
 
 				BeginTransfer(true);
-				iS(1);
+				SetRedirectLimit(1);
 				await SendRequestAsync2(url.GetText(), 1, "", false);
 			}
 			finally
@@ -722,21 +722,21 @@ namespace CloudStorage
 
 		private void ApplyAuthMechanism() {
 			if (authMechanism == 0 || authMechanism == 1) {
-				ig(3);
+				SelectAuthScheme(3);
 			}
 			else if (authMechanism == 5) {
-				ig(6);
+				SelectAuthScheme(6);
 				base.SetAuthorizationValue(userName.GetText());
 			}
 			else {
 				if (authMechanism == 2) {
-					ig(0);
+					SelectAuthScheme(0);
 				}
 				else if (authMechanism == 3) {
-					ig(4);
+					SelectAuthScheme(4);
 				}
 				else if (authMechanism == 4) {
-					ig(5);
+					SelectAuthScheme(5);
 				}
 				else {
 					throw new ApiException(202, "Unknown AuthMechanism.");
@@ -825,7 +825,7 @@ namespace CloudStorage
 
 		protected internal override void ResetTransfer() {
 			useLocationUrl = false;
-			iS(0);
+			SetRedirectLimit(0);
 			base.ResetTransfer();
 		}
 

@@ -74,7 +74,7 @@ namespace CloudStorage {
 		protected internal void x(byte[] buffer, int offset, int count) {
 			byte[] body = new byte[Math.Max(0, count)];
 			if (count > 0) Array.Copy(buffer, offset, body, 0, count);
-			LF(body);
+			SetPostData(body);
 		}
 	}
 }

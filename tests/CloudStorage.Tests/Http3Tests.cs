@@ -59,7 +59,7 @@ namespace CloudStorage.Tests {
         // A request body larger than the server's windows goes out within them (the server answers once it has all).
         var put = new HttpRequestSender(null, owner);
         put.SetHttpVersion("3.0");
-        put.LF(big);
+        put.SetPostData(big);
         Task upload = put.PutAsync(url);
         Assert.Same(upload, await Task.WhenAny(upload, Task.Delay(300000)));
         await upload;

@@ -104,14 +104,14 @@ namespace CloudStorage.Tests {
         server.Requests.Take();
 
         http.SetUrl(server.Url("/echo"));
-        http.LF(Encoding.UTF8.GetBytes("name=value"));
+        http.SetPostData(Encoding.UTF8.GetBytes("name=value"));
         await http.PostAsync();
         Assert.EndsWith("\r\n\r\nname=value", server.Requests.Take());
         Assert.Equal("name=value", Encoding.UTF8.GetString(http.GetRawBody()));
 
         string file = Path.GetTempFileName();
         File.WriteAllText(file, "file contents");
-        http.LF(null);
+        http.SetPostData(null);
         http.U(file);
         await http.PostAsync();
         Assert.EndsWith("\r\n\r\nfile contents", server.Requests.Take());
