@@ -67,7 +67,7 @@ namespace CloudStorage {
 		private object asz;
 		private readonly EventPoster bhe;
 		/// <summary>The firewall (proxy tunnel) settings; HttpRequestSender sets them from its proxy.</summary>
-		internal FirewallData bgs = new FirewallData();
+		internal FirewallData firewallData = new FirewallData();
 		/// <summary>The state after the last connection event.</summary>
 		internal int biq;
 
@@ -80,8 +80,8 @@ namespace CloudStorage {
 
 		private FirewallView firewall {
 			get {
-				if (bgs == null) return null;
-				if (firewallView == null || firewallView.Data != bgs) firewallView = new FirewallView(bgs, this);
+				if (firewallData == null) return null;
+				if (firewallView == null || firewallView.Data != firewallData) firewallView = new FirewallView(firewallData, this);
 				return firewallView;
 			}
 		}
@@ -224,7 +224,7 @@ namespace CloudStorage {
 		private void PrepareConnection() {
 			if (remoteHost.Length == 0) throw new ApiException(1100, "No remote host is specified.");
 			if (remotePort <= 0 || remotePort > 65535) throw new ApiException(1101, "The remote port is not valid.");
-			firewallState = bgs != null && bgs.U() != 0 ? 0 : 6;
+			firewallState = firewallData != null && firewallData.GetFirewallKind() != 0 ? 0 : 6;
 			lastError = null;
 			bytesReceived = 0;
 		}
@@ -288,9 +288,9 @@ namespace CloudStorage {
 		private Task WriteAsync(byte[] data) { return connection.WriteAsync(data, 0, data.Length); }
 
 		// The firewall: its use, its detection from the environment and the tunnel request.
-		private bool UsesDirectConnection() { return bgs == null || (bgs.U() == 0 && !bgs.IsAutoDetect()); }
+		private bool UsesDirectConnection() { return firewallData == null || (firewallData.GetFirewallKind() == 0 && !firewallData.IsAutoDetect()); }
 
-		private bool UseFirewall() { return firewall != null && firewall.Enabled && bgs.U() != 0 && bgs.GetHost().Length > 0; }
+		private bool UseFirewall() { return firewall != null && firewall.Enabled && firewallData.GetFirewallKind() != 0 && firewallData.GetHost().Length > 0; }
 
 		/// <summary>The hosts reached without the firewall (no_proxy).</summary>
 		private string GetProxySettings() { return Environment.GetEnvironmentVariable("no_proxy") ?? Environment.GetEnvironmentVariable("NO_PROXY") ?? ""; }
@@ -302,12 +302,12 @@ namespace CloudStorage {
 			int port = -1;
 			ParseProxyUrl(proxy, ref host, ref port);
 			if (host.Length == 0) {
-				bgs.l(0);
+				firewallData.SetFirewallType(0);
 				return;
 			}
-			bgs.l(1);
-			bgs.v(host);
-			bgs.q(port > 0 ? port : 80);
+			firewallData.SetFirewallType(1);
+			firewallData.SetHost(host);
+			firewallData.SetPort(port > 0 ? port : 80);
 		}
 
 		/// <summary>True when a proxy can be taken from the environment.</summary>
@@ -333,7 +333,7 @@ namespace CloudStorage {
 		/// Basic credentials) and reads its status line in line mode; a digest challenge is answered.
 		/// </summary>
 		private async Task BeginFirewallAsync(byte[] data, int offset, int count, bool start) {
-			if (!start || bgs == null) return;
+			if (!start || firewallData == null) return;
 			savedLineMode = connection.GetLineMode();
 			savedLineTerminator = connection.GetLineTerminator();
 			connection.SetLineMode(true);
@@ -357,7 +357,7 @@ namespace CloudStorage {
 			connection.SetLineMode(savedLineMode);
 			connection.SetLineTerminator(savedLineTerminator);
 			await OnConnectedAsync(null);
-			NotifyConnectionStatus("Connected", 0, "OK", remoteHost + ":" + remotePort + " through " + bgs.GetHost());
+			NotifyConnectionStatus("Connected", 0, "OK", remoteHost + ":" + remotePort + " through " + firewallData.GetHost());
 		}
 
 		private Task OpenConnectionAsync(int index) {
@@ -368,7 +368,7 @@ namespace CloudStorage {
 		/// <summary>The firewall's authorization scheme: Digest once a digest challenge was read, else Basic.</summary>
 		private string GetAuthScheme() { return digestAuth.HasChallenge ? "Digest" : "Basic"; }
 
-		private string GetAuthInfo() { return "Authenticating with " + GetAuthScheme() + (bgs == null || bgs.GetUser().Length == 0 ? "." : " as " + bgs.GetUser() + "."); }
+		private string GetAuthInfo() { return "Authenticating with " + GetAuthScheme() + (firewallData == null || firewallData.GetUser().Length == 0 ? "." : " as " + firewallData.GetUser() + "."); }
 
 		/// <summary>The Proxy-Authorization value (without the scheme) for a CONNECT to the target.</summary>
 		private string BuildAuthorization(string scheme, string user, string password, string target, string body) {
@@ -394,10 +394,10 @@ namespace CloudStorage {
 
 			public bool IsAutoDetect() { return Data.IsAutoDetect(); }
 			public bool HasHost() { return Data.GetHost().Length > 0; }
-			public void SetType(int type) { Data.l(type); }
+			public void SetType(int type) { Data.SetFirewallType(type); }
 			public void SetEnabled(bool value) {
 				Enabled = value;
-				Data.e(value);
+				Data.SetEnabled(value);
 			}
 			public string GetHost() { return Data.GetHost(); }
 			public int GetPort() { return Data.GetPort(); }

@@ -20,8 +20,8 @@ namespace CloudStorage
             // U is 2 only after a connect with no error, and 0 otherwise; bgs is told true exactly
             // when U is 2.
             this.U = (error == null) ? 2 : 0;
-            if (this.bgs != null)
-                this.bgs.Z(this.U == 2);
+            if (this.firewallData != null)
+                this.firewallData.SetConnected(this.U == 2);
 
             if (error != null)
                 await this.NotifyMessageAsync(error.GetCode(), error.GetMessage());
@@ -61,8 +61,8 @@ namespace CloudStorage
             this.biq = 0;
 
             this.U = 0;
-            if (this.bgs != null)
-                this.bgs.Z(false);
+            if (this.firewallData != null)
+                this.firewallData.SetConnected(false);
 
             this.T("Remote host disconnected.", error);
 

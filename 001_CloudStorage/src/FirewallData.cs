@@ -18,38 +18,38 @@ namespace CloudStorage {
 		public FirewallData() { }
 
 		/// <summary>Type.</summary>
-		public void l(int value) { type = value; }
-		public int U() { return type; }
+		public void SetFirewallType(int value) { type = value; }
+		public int GetFirewallKind() { return type; }
 		public int GetFirewallType() { return type; }
 		/// <summary>Host.</summary>
-		public void v(string value) { host = value ?? ""; }
-		public string q() { return host; }
+		public void SetHost(string value) { host = value ?? ""; }
+		public string GetFirewallHost() { return host; }
 		public string GetHost() { return host; }
 		/// <summary>Port.</summary>
-		public void q(int value) { port = value; }
-		public int n() { return port; }
+		public void SetPort(int value) { port = value; }
+		public int GetFirewallPort() { return port; }
 		public int GetPort() { return port; }
 		/// <summary>User.</summary>
-		public void D(string value) { user = value ?? ""; }
-		public string e() { return user; }
+		public void SetUser(string value) { user = value ?? ""; }
+		public string GetFirewallUser() { return user; }
 		public string GetUser() { return user; }
 		/// <summary>Password.</summary>
-		public void a(string value) { password = value ?? ""; }
-		public string a() { return password; }
+		public void SetPassword(string value) { password = value ?? ""; }
+		public string GetFirewallPassword() { return password; }
 		public string GetPassword() { return password; }
 		/// <summary>User agent sent with the tunnel request.</summary>
-		public void T(string value) { userAgent = value ?? ""; }
+		public void SetUserAgent(string value) { userAgent = value ?? ""; }
 		public string GetUserAgent() { return userAgent; }
 		/// <summary>The connection through the firewall is up.</summary>
-		public void Z(bool value) { connected = value; }
-		public bool T() { return connected; }
+		public void SetConnected(bool value) { connected = value; }
+		public bool IsConnected() { return connected; }
 		/// <summary>Target named in the tunnel request (type 8).</summary>
-		public void F(string value) { target = value ?? ""; }
+		public void SetTarget(string value) { target = value ?? ""; }
 		/// <summary>The firewall was found by proxy auto-detection.</summary>
-		public void o(bool value) { autoDetect = value; }
-		public bool J() { return autoDetect; }
+		public void SetAutoDetect(bool value) { autoDetect = value; }
+		public bool GetAutoDetect() { return autoDetect; }
 		public bool IsAutoDetect() { return autoDetect; }
 		/// <summary>The firewall applies to the current host (it is not bypassed).</summary>
-		public void e(bool value) { enabled = value; }
+		public void SetEnabled(bool value) { enabled = value; }
 	}
 }

@@ -143,7 +143,7 @@ namespace CloudStorage {
 		private bool AllowCompression { get { return allowCompression; } }
 		private string RequestContentType { get { return contentType2; } }
 		private byte[] RequestHeaderBytes { get { return RequestBody; } set { RequestBody = value; } }
-		private FirewallData Firewall { get { if (bgs == null) bgs = new FirewallData(); return bgs; } }
+		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
 		private ContentDecoder PostDataCompression { get { return chunkReader; } }
 		private IAuthMethod UploadStream { get { return ggq; } }
 		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).X; } }

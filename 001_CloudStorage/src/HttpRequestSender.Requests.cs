@@ -308,7 +308,7 @@ namespace CloudStorage
 					}
 					if (keepAlive)
 					{
-						while (Am() || (bgs != null && bgs.T()))
+						while (Am() || (firewallData != null && firewallData.IsConnected()))
 						{
 							await k();
 						}

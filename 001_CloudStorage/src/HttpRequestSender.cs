@@ -331,8 +331,8 @@ namespace CloudStorage {
 		{
 			if (lastRequestHost.Length != 0 && scheme.Length == 0) this.ResetState2();
 			this.lastRequestHost = scheme;
-			if ((this.bgs == null)) {
-				this.bgs = new FirewallData();
+			if ((this.firewallData == null)) {
+				this.firewallData = new FirewallData();
 			}
 			string proxyHost = this.FindProxyHost(scheme);
 			// While connected, if no https proxy is listed, the http entry is used instead.
@@ -341,35 +341,35 @@ namespace CloudStorage {
 				scheme = "http";
 				proxyHost = this.FindProxyHost(scheme);
 			}
-			this.bgs.v(proxyHost);
-			this.bgs.q(this.FindProxyPort(scheme));
+			this.firewallData.SetHost(proxyHost);
+			this.firewallData.SetPort(this.FindProxyPort(scheme));
 			if (CharsetHolder.X()) {
 				if (ChatSession.tV()) {
 					string detectedHost = "";
 					int detectedPort = -1;
 					ChatSession.v(proxyUrl, ref detectedHost, ref detectedPort);
 					if (detectedHost.Length > 0 && detectedPort > -1) {
-						this.bgs.v(detectedHost);
-						this.bgs.q(detectedPort);
+						this.firewallData.SetHost(detectedHost);
+						this.firewallData.SetPort(detectedPort);
 					}
 				}
 			}
-			string firewallHost = this.bgs.q();
-			int firewallPort = this.bgs.n();
+			string firewallHost = this.firewallData.GetFirewallHost();
+			int firewallPort = this.firewallData.GetFirewallPort();
 			if (((firewallHost.Length == 0) || (firewallPort == 0))) {
-				this.bgs.l(0);
+				this.firewallData.SetFirewallType(0);
 			}
 			else if (scheme.Equals("http")) {
-				this.bgs.l(7);
+				this.firewallData.SetFirewallType(7);
 			}
 			else if (scheme.Equals("https")) {
-				this.bgs.l(1);
+				this.firewallData.SetFirewallType(1);
 			}
 			else if (scheme.Equals("socks")) {
-				this.bgs.l(3);
+				this.firewallData.SetFirewallType(3);
 			}
 			else {
-				this.bgs.l(0);
+				this.firewallData.SetFirewallType(0);
 			}
 		}
 		private string FindProxyHost(String scheme)
@@ -435,13 +435,13 @@ namespace CloudStorage {
 		public void UseProxy(String scheme)
 		{
 			this.ConfigureProxy(scheme);
-			if (bgs.U() == 0) {
+			if (firewallData.GetFirewallKind() == 0) {
 				this.ConfigureProxy("socks");
 			}
 			else if (scheme.Equals("http") || scheme.Equals("https")) {
-				ProxySettings.Y(bgs.q());
-				ProxySettings.p(bgs.n());
-				bgs.l(0);
+				ProxySettings.Y(firewallData.GetFirewallHost());
+				ProxySettings.p(firewallData.GetFirewallPort());
+				firewallData.SetFirewallType(0);
 			}
 		}
 		private void BeginRequest(string method)
@@ -461,7 +461,7 @@ namespace CloudStorage {
 			string requestInfo = "Sending Request: " + method + " (HTTP " + httpVersion + ") to " + this.GetRequestUrl();
 			string proxyInfo = "";
 			string proxyList = "";
-			if ((this.ProxySettings.F() || this.bgs.J()) && this.sendProxyInfo)
+			if ((this.ProxySettings.F() || this.firewallData.GetAutoDetect()) && this.sendProxyInfo)
 			{
 				TextBuffer2 pacLog = new TextBuffer2();
 				proxyList = ProxyData.W(this.proxyUrl, pacLog);
@@ -476,19 +476,19 @@ namespace CloudStorage {
 				{
 					string[] proxyEntries = StringUtil2.Split(proxyList,";");
 					int colon = proxyEntries[0].LastIndexOf(":",StringComparison.Ordinal);
-					this.bgs.q(int.Parse(proxyEntries[0].Substring(((int)(colon + 1)))));
+					this.firewallData.SetPort(int.Parse(proxyEntries[0].Substring(((int)(colon + 1)))));
 					if (proxyEntries[0].StartsWith("https://",StringComparison.Ordinal))
 					{
 						int prefixLength = "https://".Length;
-						this.bgs.v(proxyEntries[0].Substring(prefixLength,((int)(colon - prefixLength))));
-						this.bgs.l(1);
+						this.firewallData.SetHost(proxyEntries[0].Substring(prefixLength,((int)(colon - prefixLength))));
+						this.firewallData.SetFirewallType(1);
 					}
 					else
 					{
-						this.bgs.v(proxyEntries[0].Substring(0,colon));
-						this.bgs.l(3);
+						this.firewallData.SetHost(proxyEntries[0].Substring(0,colon));
+						this.firewallData.SetFirewallType(3);
 					}
-					this.bgs.o(true);
+					this.firewallData.SetAutoDetect(true);
 				}
 			}
 			if ((proxyList.Length == 0) && this.ProxySettings.F())
@@ -497,16 +497,16 @@ namespace CloudStorage {
 					this.UseProxy(this.host);
 				}
 				else {
-					if (this.bgs != null) this.bgs.l(0);
+					if (this.firewallData != null) this.firewallData.SetFirewallType(0);
 					if (this.ProxySettings.D().Length > 0) this.ProxySettings.Y("");
 				}
 			}
 			// The bypass decision comes after proxy selection and is applied to both the firewall
 			// and ProxySettings. Every later proxy step checks it.
 			bool bypassProxy = ProxyData.C(base.ek(),this.serverHost,(int)this.port, this.host);
-			if ((this.bgs != null))
+			if ((this.firewallData != null))
 			{
-				this.bgs.e(!bypassProxy);
+				this.firewallData.SetEnabled(!bypassProxy);
 			}
 			if ((this.ProxySettings != null))
 			{
@@ -517,7 +517,7 @@ namespace CloudStorage {
 			// firewall. Otherwise the connection goes straight to the server host and port.
 			if (((this.ProxySettings.D().Length > 0) && (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
 			{
-				this.bgs.l(0);
+				this.firewallData.SetFirewallType(0);
 				this.oA(this.ProxySettings.D());
 				this.ou(this.ProxySettings.l());
 				// Passwords go through MaskPassword before anything reaches the log.
@@ -530,7 +530,7 @@ namespace CloudStorage {
 			}
 			if (!StringUtil2.IsNullOrEmpty(this.contentDisposition))
 			{
-				this.bgs.T(this.contentDisposition);
+				this.firewallData.SetUserAgent(this.contentDisposition);
 			}
 			if (StringUtil2.EqualsIgnoreCase(this.host, HttpScheme))
 			{
@@ -559,34 +559,34 @@ namespace CloudStorage {
 					{
 						case 0:
 						case 3:
-							this.bgs.l(1);
+							this.firewallData.SetFirewallType(1);
 							break;
 						case 1:
-							this.bgs.l(8);
-							this.bgs.F(this.GetReferrer());
+							this.firewallData.SetFirewallType(8);
+							this.firewallData.SetTarget(this.GetReferrer());
 							break;
 						case 4:
-							this.bgs.l(4);
+							this.firewallData.SetFirewallType(4);
 							break;
 						case 5:
-							this.bgs.l(5);
+							this.firewallData.SetFirewallType(5);
 							break;
 						default:
 							break;
 					}
-					this.bgs.v(this.ProxySettings.D());
-					this.bgs.q(this.ProxySettings.l());
-					this.bgs.D(this.ProxySettings.o());
-					this.bgs.a(this.ProxySettings.q());
+					this.firewallData.SetHost(this.ProxySettings.D());
+					this.firewallData.SetPort(this.ProxySettings.l());
+					this.firewallData.SetUser(this.ProxySettings.o());
+					this.firewallData.SetPassword(this.ProxySettings.q());
 					break;
 					default:
 						break;
 				}
 			}
-			if ((((this.bgs.U() != 0) && !bypassProxy)))
+			if ((((this.firewallData.GetFirewallKind() != 0) && !bypassProxy)))
 			{
 				// When a firewall is active, this text replaces the proxy text built above.
-				proxyInfo = " via proxy server '" + this.bgs.q() + ":" + this.bgs.n().ToString() + "' with credentials '" + this.bgs.e() + "\\" + this.MaskPassword(this.bgs.a()) + "' (" + this.ProxySettings.p() + ")";
+				proxyInfo = " via proxy server '" + this.firewallData.GetFirewallHost() + ":" + this.firewallData.GetFirewallPort().ToString() + "' with credentials '" + this.firewallData.GetFirewallUser() + "\\" + this.MaskPassword(this.firewallData.GetFirewallPassword()) + "' (" + this.ProxySettings.p() + ")";
 			}
 			this.LogInfo(requestInfo + proxyInfo);
 		}

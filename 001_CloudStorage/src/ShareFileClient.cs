@@ -16,8 +16,8 @@ namespace CloudStorage {
     public void E(string value) { SetLocalHost(value); }
     public bool eP() { return IsIdle(); }
     /// <summary>Firewall: the connection's firewall settings (ChatSession's).</summary>
-    public FirewallData tJ() { return bgs; }
-    public void oW(FirewallData value) { bgs = value; }
+    public FirewallData tJ() { return firewallData; }
+    public void oW(FirewallData value) { firewallData = value; }
 
     /// <summary>AccountSubdomain.</summary>
     public string q() { return GetAccountSubdomain(); }
