@@ -78,8 +78,8 @@ isDefaultPort = fqh == 443;
 if (includeRequestLine)
     {
 header.Append(String.Concat(httpMethod, " "));
-bool bypassProxy = ProxyData.C(base.ek(), foy, fqh, fox);
-if (fqv.D().Length > 0 && fqv.v(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
+bool bypassProxy = ProxyData.IsInBypassList(base.ek(), foy, fqh, fox);
+if (fqv.GetProxyServer().Length > 0 && fqv.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
     {
 header.Append(String.Concat(fox, "://", foy));
 if (! isDefaultPort)
@@ -112,8 +112,8 @@ header.Append(String.Concat(":", fqh.ToString()));
 }
 if (fpg.Length > 0)
     header.Append(String.Concat("Authorization: ", fpg, "\r\n"));
-if (fqv.a().Length > 0)
-    header.Append(String.Concat("Proxy-Authorization: ", fqv.a(), "\r\n"));
+if (fqv.GetAuthorization().Length > 0)
+    header.Append(String.Concat("Proxy-Authorization: ", fqv.GetAuthorization(), "\r\n"));
 if (fph.Length > 0)
     header.Append(String.Concat("Accept: ", fph, "\r\n"));
 if (foq && fpi.Length > 0)
@@ -132,7 +132,7 @@ if (fpo.Equals("1.1") || fpo.Equals("2.0"))
     {
 if (w.Length > 0)
     header.Append(String.Concat("Range: bytes=", w, "\r\n"));
-if (! foo && ! fop && fqv.D().Length == 0)
+if (! foo && ! fop && fqv.GetProxyServer().Length == 0)
     {
 header.Append("Connection: close\r\n");
 }

@@ -152,72 +152,72 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.v().ToString();
+					 return this.fqv.GetAuthScheme().ToString();
 				}
-				this.fqv.I(v.GetInt());
+				this.fqv.SetAuthScheme(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyAuthorization"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.a();
+					 return this.fqv.GetAuthorization();
 				}
-				this.fqv.T(v.GetValue());
+				this.fqv.SetAuthorization(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPassword"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.q();
+					 return this.fqv.GetProxyPassword();
 				}
-				this.fqv.W(v.GetValue());
+				this.fqv.SetPassword(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyUser"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.o();
+					 return this.fqv.GetProxyUser();
 				}
-				this.fqv.M(v.GetValue());
+				this.fqv.SetUser(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyServer"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.D();
+					 return this.fqv.GetProxyServer();
 				}
-				this.fqv.Y(v.GetValue());
+				this.fqv.SetServer(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.l().ToString();
+					 return this.fqv.GetProxyPort().ToString();
 				}
-				this.fqv.p(v.GetInt());
+				this.fqv.SetPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxySSL"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.U().ToString();
+					 return this.fqv.GetSslMode().ToString();
 				}
-				this.fqv.x(v.GetInt());
+				this.fqv.SetSslMode(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyKerberosSPN"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.T();
+					 return this.fqv.GetServicePrincipal();
 				}
-				this.fqv.q(v.GetValue());
+				this.fqv.SetServicePrincipal(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("IfModifiedSince"))

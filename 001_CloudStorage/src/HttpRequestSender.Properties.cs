@@ -24,7 +24,7 @@ namespace CloudStorage
 			// reports 160 rather than the generic 151.
 			if (this.boundary.Length > 0 && this.ggt == 3)
 				throw new ApiException(160, "Server requires authentication and AuthScheme was set to authNone.");
-			if (this.proxyAuthenticate.Length > 0 && this.ProxySettings.v() == 3)
+			if (this.proxyAuthenticate.Length > 0 && this.ProxySettings.GetAuthScheme() == 3)
 				throw new ApiException(160, "Server requires proxy authentication and proxy AuthScheme was set to authNone.");
 			// A range request accepts only 206. A 200 is rejected here even though the next check
 			// would pass it.
@@ -178,7 +178,7 @@ namespace CloudStorage
 			}
 			else if (name.StartsWith("proxy-authenticate", StringComparison.Ordinal))
 			{
-				int proxyScheme = this.ProxySettings.v();
+				int proxyScheme = this.ProxySettings.GetAuthScheme();
 				string loweredProxy = value.ToLower(CultureInfo.InvariantCulture);
 				if ((proxyScheme == 6 || proxyScheme == 0) && loweredProxy.IndexOf("basic", StringComparison.Ordinal) > -1)
 				{
@@ -298,9 +298,9 @@ namespace CloudStorage
 			this.followRedirects = this.ggt == 4 || this.ggt == 5;
 			this.proxyAuthenticate = (this.boundary = (this.certificatePassword = ""));
 			this.bodyOffset = 0;
-			this.ProxySettings.M("");
-			this.ProxySettings.W("");
-			this.ProxySettings.k = "";
+			this.ProxySettings.SetUser("");
+			this.ProxySettings.SetPassword("");
+			this.ProxySettings.authorizationValue = "";
 			// acceptHeader and referer survive only when connectionPool2 exists, its cc() holds
 			// and reuseSession is set.
 			if (!(this.connectionPool2 != null && this.connectionPool2.cc()) || !this.reuseSession)
@@ -352,7 +352,7 @@ namespace CloudStorage
 				// empty.
 				bool isProxy = this.boundary.Length == 0;
 				string challenge = isProxy ? this.proxyAuthenticate.ToLower(CultureInfo.InvariantCulture) : this.boundary.ToLower(CultureInfo.InvariantCulture);
-				int scheme = isProxy ? this.ProxySettings.v() : this.ggt;
+				int scheme = isProxy ? this.ProxySettings.GetAuthScheme() : this.ggt;
 				switch (scheme)
 				{
 					case 0:
@@ -381,7 +381,7 @@ namespace CloudStorage
 							{
 								// Restart when no proxy authorization has been built yet or when
 								// certificatePassword holds a value.
-								if (this.ProxySettings.k.Length == 0 || this.certificatePassword.Length != 0)
+								if (this.ProxySettings.authorizationValue.Length == 0 || this.certificatePassword.Length != 0)
 								{
 									this.SetPendingError(null);
 									restarted = true;
@@ -668,57 +668,57 @@ namespace CloudStorage
 				return;
 
 			string scheme = "";
-			switch (this.ProxySettings.v())
+			switch (this.ProxySettings.GetAuthScheme())
 			{
 				case 0:
 					// Basic
-					this.ProxySettings.k = "";
-					if (this.ProxySettings.o().Length != 0 || this.ProxySettings.q().Length != 0)
+					this.ProxySettings.authorizationValue = "";
+					if (this.ProxySettings.GetProxyUser().Length != 0 || this.ProxySettings.GetProxyPassword().Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.ProxySettings.k = "Basic " + StringUtil2.EncodeAs(1, this.ProxySettings.o() + ":" + this.ProxySettings.q());
+						this.ProxySettings.authorizationValue = "Basic " + StringUtil2.EncodeAs(1, this.ProxySettings.GetProxyUser() + ":" + this.ProxySettings.GetProxyPassword());
 					}
 				break;
 				case 1:
 					// Digest
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					// Digest also needs a recorded proxy challenge; Basic needs only a user or a
 					// password.
-					if ((this.ProxySettings.o().Length != 0 || this.ProxySettings.q().Length != 0) && this.proxyAuthenticate.Length > 0)
+					if ((this.ProxySettings.GetProxyUser().Length != 0 || this.ProxySettings.GetProxyPassword().Length != 0) && this.proxyAuthenticate.Length > 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.proxyDigestAuth.K(this.ProxySettings.o(), this.ProxySettings.q());
+						this.proxyDigestAuth.K(this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword());
 						this.proxyDigestAuth.g(this.cacheKey, this.GetReferrer(), this.GetResponseBody());
-						this.ProxySettings.k = this.proxyDigestAuth.C();
+						this.ProxySettings.authorizationValue = this.proxyDigestAuth.C();
 					}
 				break;
 				case 4:
 					// NTLM
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					// NTLM builds a header when isProxyRequest is set and no certificatePassword
 					// exists yet, or once a challenge is recorded.
 					if ((this.isProxyRequest && this.certificatePassword.Length == 0) || this.proxyAuthenticate.Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						this.ProxySettings.k = this.authScheme + " " + this.D(this.authScheme, this.ProxySettings.o(), this.ProxySettings.q(), this.serverHost, this.certificatePassword);
+						this.ProxySettings.authorizationValue = this.authScheme + " " + this.D(this.authScheme, this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), this.serverHost, this.certificatePassword);
 						this.LogVerbose(base.S(), "ProxyRequest");
 					}
 				break;
 				case 5:
 					// Negotiate
-					this.ProxySettings.k = "";
+					this.ProxySettings.authorizationValue = "";
 					if (this.isProxyRequest || this.proxyAuthenticate.Length != 0)
 					{
-						scheme = this.ProxySettings.p();
+						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
-						string servicePrincipal = this.ProxySettings.T();
+						string servicePrincipal = this.ProxySettings.GetServicePrincipal();
 						// Without a configured principal, "HTTP/" followed by serverHost is used.
 						if (StringUtil2.IsNullOrEmpty(servicePrincipal))
 							servicePrincipal = "HTTP/" + this.serverHost;
-						this.ProxySettings.k = "Negotiate " + this.D("Negotiate", this.ProxySettings.o(), this.ProxySettings.q(), servicePrincipal, this.certificatePassword);
+						this.ProxySettings.authorizationValue = "Negotiate " + this.D("Negotiate", this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), servicePrincipal, this.certificatePassword);
 						this.LogVerbose(base.S(), "ProxyRequest");
 					}
 				break;
@@ -727,8 +727,8 @@ namespace CloudStorage
 			// attempts, with password and header masked.
 			if (!StringUtil2.IsNullOrEmpty(scheme))
 			{
-				this.LogVerbose("Proxy Authorization: " + this.MaskPassword(this.ProxySettings.k), "Info");
-				string message = "Authenticating to Proxy: Server '" + this.ProxySettings.D() + "' on port " + this.ProxySettings.l().ToString() + " with AuthScheme " + scheme + ". User:'" + this.ProxySettings.o() + "', Password:'" + this.MaskPassword(this.ProxySettings.q()) + "'";
+				this.LogVerbose("Proxy Authorization: " + this.MaskPassword(this.ProxySettings.authorizationValue), "Info");
+				string message = "Authenticating to Proxy: Server '" + this.ProxySettings.GetProxyServer() + "' on port " + this.ProxySettings.GetProxyPort().ToString() + " with AuthScheme " + scheme + ". User:'" + this.ProxySettings.GetProxyUser() + "', Password:'" + this.MaskPassword(this.ProxySettings.GetProxyPassword()) + "'";
 				this.LogVerbose(message, "Info");
 			}
 		}

@@ -214,7 +214,7 @@ namespace CloudStorage
 							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, errorMessage));
 						}
-						else if (foi != 4 && fpv.Length > 0 && fqv.k.Length == 0)
+						else if (foi != 4 && fpv.Length > 0 && fqv.authorizationValue.Length == 0)
 						{
 							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, proxyErrorMessage));

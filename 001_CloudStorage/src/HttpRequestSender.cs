@@ -376,10 +376,10 @@ namespace CloudStorage {
 		{
 			string proxyList;
 			NtlmToken tokenizer;
-			if (!ProxyData.fC(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.bjf)) {
 				return "";
 			}
-			proxyList = ProxyData.ff(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.bjf);
 			tokenizer = new NtlmToken(proxyList,";");
 			while (tokenizer.q()) {
 				string entry = tokenizer.I();
@@ -410,10 +410,10 @@ namespace CloudStorage {
 			string proxyList;
 			NtlmToken tokenizer;
 			int result;
-			if (!ProxyData.fC(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.bjf)) {
 				return 0;
 			}
-			proxyList = ProxyData.ff(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.bjf);
 			tokenizer = new NtlmToken(proxyList,";");
 			result = 0;
 			while (tokenizer.q()) {
@@ -439,8 +439,8 @@ namespace CloudStorage {
 				this.ConfigureProxy("socks");
 			}
 			else if (scheme.Equals("http") || scheme.Equals("https")) {
-				ProxySettings.Y(firewallData.GetFirewallHost());
-				ProxySettings.p(firewallData.GetFirewallPort());
+				ProxySettings.SetServer(firewallData.GetFirewallHost());
+				ProxySettings.SetPort(firewallData.GetFirewallPort());
 				firewallData.SetFirewallType(0);
 			}
 		}
@@ -461,10 +461,10 @@ namespace CloudStorage {
 			string requestInfo = "Sending Request: " + method + " (HTTP " + httpVersion + ") to " + this.GetRequestUrl();
 			string proxyInfo = "";
 			string proxyList = "";
-			if ((this.ProxySettings.F() || this.firewallData.GetAutoDetect()) && this.sendProxyInfo)
+			if ((this.ProxySettings.GetAutoDetect() || this.firewallData.GetAutoDetect()) && this.sendProxyInfo)
 			{
 				TextBuffer2 pacLog = new TextBuffer2();
-				proxyList = ProxyData.W(this.proxyUrl, pacLog);
+				proxyList = ProxyData.FindSystemProxy(this.proxyUrl, pacLog);
 				string[] logLines = StringUtil2.Split(pacLog.GetText(),"\r\n");
 				int lineIndex = 0;
 				while (lineIndex < logLines.Length)
@@ -491,37 +491,37 @@ namespace CloudStorage {
 					this.firewallData.SetAutoDetect(true);
 				}
 			}
-			if ((proxyList.Length == 0) && this.ProxySettings.F())
+			if ((proxyList.Length == 0) && this.ProxySettings.GetAutoDetect())
 			{
-				if (!ProxyData.p(this.serverHost,(int)this.port, this.host)) {
+				if (!ProxyData.IsSystemBypassed(this.serverHost,(int)this.port, this.host)) {
 					this.UseProxy(this.host);
 				}
 				else {
 					if (this.firewallData != null) this.firewallData.SetFirewallType(0);
-					if (this.ProxySettings.D().Length > 0) this.ProxySettings.Y("");
+					if (this.ProxySettings.GetProxyServer().Length > 0) this.ProxySettings.SetServer("");
 				}
 			}
 			// The bypass decision comes after proxy selection and is applied to both the firewall
 			// and ProxySettings. Every later proxy step checks it.
-			bool bypassProxy = ProxyData.C(base.ek(),this.serverHost,(int)this.port, this.host);
+			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost,(int)this.port, this.host);
 			if ((this.firewallData != null))
 			{
 				this.firewallData.SetEnabled(!bypassProxy);
 			}
 			if ((this.ProxySettings != null))
 			{
-				this.ProxySettings.n(!bypassProxy);
+				this.ProxySettings.SetEnabled(!bypassProxy);
 			}
 			// The connection goes to the proxy only when a proxy host is set, its type for this
 			// scheme is not 3, and it is not bypassed. Type 3 is handled below through the
 			// firewall. Otherwise the connection goes straight to the server host and port.
-			if (((this.ProxySettings.D().Length > 0) && (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
+			if (((this.ProxySettings.GetProxyServer().Length > 0) && (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
 			{
 				this.firewallData.SetFirewallType(0);
-				this.oA(this.ProxySettings.D());
-				this.ou(this.ProxySettings.l());
+				this.oA(this.ProxySettings.GetProxyServer());
+				this.ou(this.ProxySettings.GetProxyPort());
 				// Passwords go through MaskPassword before anything reaches the log.
-				proxyInfo = " via proxy server '" + this.ProxySettings.D() + ":" + this.ProxySettings.l().ToString() + "' with credentials '" + this.ProxySettings.o() + "\\" + this.MaskPassword(this.ProxySettings.q()) + "' (" + this.ProxySettings.p() + ")";
+				proxyInfo = " via proxy server '" + this.ProxySettings.GetProxyServer() + ":" + this.ProxySettings.GetProxyPort().ToString() + "' with credentials '" + this.ProxySettings.GetProxyUser() + "\\" + this.MaskPassword(this.ProxySettings.GetProxyPassword()) + "' (" + this.ProxySettings.GetAuthSchemeName() + ")";
 			}
 			else
 			{
@@ -544,9 +544,9 @@ namespace CloudStorage {
 			{
 				throw new ApiException(153,"Specified URLScheme is invalid.");
 			}
-			if ((this.ProxySettings.D().Length > 0) && !bypassProxy)
+			if ((this.ProxySettings.GetProxyServer().Length > 0) && !bypassProxy)
 			{
-				switch (this.ProxySettings.v(StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme)))
+				switch (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme)))
 				{
 					case 1:
 						this.JA(1);
@@ -555,7 +555,7 @@ namespace CloudStorage {
 						this.JA(3);
 						break;
 					case 3:
-					switch (this.ProxySettings.v())
+					switch (this.ProxySettings.GetAuthScheme())
 					{
 						case 0:
 						case 3:
@@ -574,10 +574,10 @@ namespace CloudStorage {
 						default:
 							break;
 					}
-					this.firewallData.SetHost(this.ProxySettings.D());
-					this.firewallData.SetPort(this.ProxySettings.l());
-					this.firewallData.SetUser(this.ProxySettings.o());
-					this.firewallData.SetPassword(this.ProxySettings.q());
+					this.firewallData.SetHost(this.ProxySettings.GetProxyServer());
+					this.firewallData.SetPort(this.ProxySettings.GetProxyPort());
+					this.firewallData.SetUser(this.ProxySettings.GetProxyUser());
+					this.firewallData.SetPassword(this.ProxySettings.GetProxyPassword());
 					break;
 					default:
 						break;
@@ -586,7 +586,7 @@ namespace CloudStorage {
 			if ((((this.firewallData.GetFirewallKind() != 0) && !bypassProxy)))
 			{
 				// When a firewall is active, this text replaces the proxy text built above.
-				proxyInfo = " via proxy server '" + this.firewallData.GetFirewallHost() + ":" + this.firewallData.GetFirewallPort().ToString() + "' with credentials '" + this.firewallData.GetFirewallUser() + "\\" + this.MaskPassword(this.firewallData.GetFirewallPassword()) + "' (" + this.ProxySettings.p() + ")";
+				proxyInfo = " via proxy server '" + this.firewallData.GetFirewallHost() + ":" + this.firewallData.GetFirewallPort().ToString() + "' with credentials '" + this.firewallData.GetFirewallUser() + "\\" + this.MaskPassword(this.firewallData.GetFirewallPassword()) + "' (" + this.ProxySettings.GetAuthSchemeName() + ")";
 			}
 			this.LogInfo(requestInfo + proxyInfo);
 		}

@@ -4,25 +4,25 @@ using System.Net;
 namespace CloudStorage {
 	/// <summary>The proxy settings' names that the HTTP component calls, and the system proxy look-ups.</summary>
 	internal sealed partial class ProxyData {
-		public void I(int scheme) { authScheme = scheme; }
+		public void SetAuthScheme(int scheme) { authScheme = scheme; }
 		/// <summary>The Proxy-Authorization value (set directly, or built from the credentials).</summary>
-		public string a() { return k; }
-		public void T(string value) { k = value ?? ""; }
-		public int U() { return sslMode; }
-		public void x(int mode) { sslMode = mode; }
-		public void q(string spn) { servicePrincipal = spn ?? ""; }
+		public string GetAuthorization() { return authorizationValue; }
+		public void SetAuthorization(string value) { authorizationValue = value ?? ""; }
+		public int GetSslMode() { return sslMode; }
+		public void SetSslMode(int mode) { sslMode = mode; }
+		public void SetServicePrincipal(string spn) { servicePrincipal = spn ?? ""; }
 
 		/// <summary>True when a system proxy list is configured.</summary>
-		public static bool fC(object proxyList) { return proxyList != null && proxyList.ToString().Length > 0; }
+		public static bool HasProxyList(object proxyList) { return proxyList != null && proxyList.ToString().Length > 0; }
 		/// <summary>The system proxy list ("http=host:port;https=host:port" or "host:port").</summary>
-		public static string ff(object proxyList) { return proxyList == null ? "" : proxyList.ToString(); }
+		public static string GetProxyListText(object proxyList) { return proxyList == null ? "" : proxyList.ToString(); }
 
 		/// <summary>
 		/// The proxy that the system's proxy configuration (auto-config included, where the platform runs it)
 		/// gives for a URL, as "host:port" or "https://host:port"; "" when the URL goes direct. Each step is
 		/// written to log.
 		/// </summary>
-		public static string W(string url, TextBuffer2 log) {
+		public static string FindSystemProxy(string url, TextBuffer2 log) {
 			try {
 				Uri target = new Uri(url);
 				IWebProxy system = WebRequest.GetSystemWebProxy();
@@ -41,7 +41,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True when the system proxy configuration sends the host straight, not through the proxy.</summary>
-		public static bool p(string host, int port, string scheme) {
+		public static bool IsSystemBypassed(string host, int port, string scheme) {
 			try {
 				Uri target = new Uri((string.IsNullOrEmpty(scheme) ? "http" : scheme.ToLowerInvariant()) + "://" + host + ":" + port + "/");
 				return WebRequest.GetSystemWebProxy().IsBypassed(target);

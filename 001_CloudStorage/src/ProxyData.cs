@@ -17,36 +17,36 @@ namespace CloudStorage {
 		private bool autoDetect;
 		private bool enabled = true;
 		private string servicePrincipal = "";
-		public string k = "";
+		public string authorizationValue = "";
 
 		public string GetServer() { return server; }
-		public string D() { return server; }
-		public void Y(string value) { server = value ?? ""; }
+		public string GetProxyServer() { return server; }
+		public void SetServer(string value) { server = value ?? ""; }
 		public int GetPort() { return port; }
-		public int l() { return port; }
-		public void p(int value) { port = value; }
+		public int GetProxyPort() { return port; }
+		public void SetPort(int value) { port = value; }
 		public string GetUser() { return user; }
-		public string o() { return user; }
-		public void M(string value) { user = value ?? ""; }
+		public string GetProxyUser() { return user; }
+		public void SetUser(string value) { user = value ?? ""; }
 		public string GetPassword() { return password; }
-		public string q() { return password; }
-		public void W(string value) { password = value ?? ""; }
+		public string GetProxyPassword() { return password; }
+		public void SetPassword(string value) { password = value ?? ""; }
 		public bool IsAutoDetect() { return autoDetect; }
-		public bool F() { return autoDetect; }
-		public int v() { return authScheme; }
+		public bool GetAutoDetect() { return autoDetect; }
+		public int GetAuthScheme() { return authScheme; }
 		/// <summary>The authorization scheme's name.</summary>
-		public string p() { return authScheme >= 0 && authScheme < SchemeNames.Length ? SchemeNames[authScheme] : authScheme.ToString(); }
+		public string GetAuthSchemeName() { return authScheme >= 0 && authScheme < SchemeNames.Length ? SchemeNames[authScheme] : authScheme.ToString(); }
 		/// <summary>The SSL mode for a request; automatic means a tunnel for https and plain for http.</summary>
-		public int v(bool https) { return sslMode == 0 ? (https ? 3 : 2) : sslMode; }
+		public int GetRequestSslMode(bool https) { return sslMode == 0 ? (https ? 3 : 2) : sslMode; }
 		/// <summary>Whether the proxy is used for the current request (false when the host is bypassed).</summary>
-		public void n(bool value) { enabled = value; }
-		public string T() { return servicePrincipal; }
+		public void SetEnabled(bool value) { enabled = value; }
+		public string GetServicePrincipal() { return servicePrincipal; }
 
 		/// <summary>
 		/// True when host is in the bypass list (entries split by ';' or ',', '*' wildcards, "&lt;local&gt;" for
 		/// names without a dot).
 		/// </summary>
-		public static bool C(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
+		public static bool IsInBypassList(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
 		/// <summary>True when the host is reached directly (it is in the bypass list).</summary>
 		public static bool IsAvailable(string bypassList, string host, int port, string scheme) { return IsBypassed(host, port, bypassList); }
 		public static bool IsBypassed(string host, int port, string bypassList) {

@@ -9,10 +9,10 @@ namespace nsoftware.async.CloudStorage {
 		public Proxy() : this(new ProxyData()) { }
 		public Proxy(string server, int port) : this() { Server = server; Port = port; }
 
-		public string Server { get { return data.GetServer(); } set { data.Y(value); } }
-		public int Port { get { return data.GetPort(); } set { data.p(value); } }
-		public string User { get { return data.GetUser(); } set { data.M(value); } }
-		public string Password { get { return data.GetPassword(); } set { data.W(value); } }
+		public string Server { get { return data.GetServer(); } set { data.SetServer(value); } }
+		public int Port { get { return data.GetPort(); } set { data.SetPort(value); } }
+		public string User { get { return data.GetUser(); } set { data.SetUser(value); } }
+		public string Password { get { return data.GetPassword(); } set { data.SetPassword(value); } }
 
 		internal ProxyData Unwrap() { return data; }
 	}
