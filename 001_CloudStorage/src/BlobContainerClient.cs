@@ -359,7 +359,7 @@ namespace CloudStorage {
       // ResetDefaults leaves dateFormat in.
       if (targetFormat.Length() == 0 || value.Length == 0) return value; else {
         PollEngine converter = new PollEngine(value, format);
-        return converter.n(targetFormat.GetText());
+        return converter.Format(targetFormat.GetText());
       }
     }
     private int ParseBlobType(string value) {

@@ -279,7 +279,7 @@ namespace CloudStorage
                 // With a ticket the resumed flow is taken and the full exchange below is skipped.
                 if (Ticket != null)
                 {
-                    Engine.bun.MasterSecret = Ticket.q();
+                    Engine.bun.MasterSecret = Ticket.GetMasterSecret();
                     Engine.l = true;
                     Engine.IC(Engine.bun);
                     await Engine.pr();
@@ -671,7 +671,7 @@ namespace CloudStorage
                 // switches to the resumed state and copies this session into the stored one.
                 if (Engine.bus != null && SessionId.Length != 0)
                 {
-                    if (Engine.bus.U(SessionId))
+                    if (Engine.bus.WasResumed(SessionId))
                     {
                         Engine.buo = 8;
                         Engine.IC(Engine.bun);

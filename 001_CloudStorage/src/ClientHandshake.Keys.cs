@@ -535,10 +535,10 @@ namespace CloudStorage {
                 context.PeerCertificate = PreviousContext.PeerCertificate;
                 context.MasterSecret = PreviousContext.MasterSecret;
             }
-            if (Session != null && Session.n()) {
-                if (CanResumeSession && Session.q(ServerName)) {
-                    context.SessionId = Session.H();
-                    context.MasterSecret = Session.q();
+            if (Session != null && Session.CanResume()) {
+                if (CanResumeSession && Session.IsForHost(ServerName)) {
+                    context.SessionId = Session.GetId();
+                    context.MasterSecret = Session.GetMasterSecret();
                     this.ReportSslStatus("Resuming previous SSL session.");
                 }
             }

@@ -549,7 +549,7 @@ namespace CloudStorage {
 					// Otherwise it is installed through IB.
 					if (Owner.buk) {
 						Owner.bus = Owner.bun.ToSession();
-						Owner.bus.H(Owner.bux);
+						Owner.bus.SetHost(Owner.bux);
 					} else {
 						Owner.IB(Owner.bun.ToSession());
 					}

@@ -30,37 +30,37 @@ namespace CloudStorage {
 		}
 
 		/// <summary>True while a Kerberos token is held for the session (the user and referer survive a reset).</summary>
-		public bool cc() { return token.Length > 0 && autoRefresh; }
+		public bool HasToken() { return token.Length > 0 && autoRefresh; }
 		/// <summary>Drops the token.</summary>
-		public void v() { token = new byte[0]; }
-		public void Dispose() { v(); u(true); }
+		public void ClearToken() { token = new byte[0]; }
+		public void Dispose() { ClearToken(); u(true); }
 
-		public string S() { return cacheFile.Length > 0 ? cacheFile : settings.ContainsKey("KeytabFile") ? settings["KeytabFile"] : ""; }
-		public string e() { return cacheFile; }
-		public void Y(string value) { cacheFile = value ?? ""; }
-		public void C(string value) { password = value ?? ""; }
-		public void x(string spn) { servicePrincipal = spn ?? ""; }
-		public void p(string value) { user = value ?? ""; }
-		public void b(string host) { kdcHost = host ?? ""; }
-		public void W(bool mutual) { mutualAuth = mutual; }
-		public bool g() { return useTcp; }
-		public void M(bool value) { useTcp = value; }
-		public string a() { return tgsKdcHost; }
-		public void S(string value) { tgsKdcHost = value ?? ""; }
-		public int W() { return tgsKdcPort; }
-		public void o(int value) { tgsKdcPort = value; }
-		public string cj() { return realm; }
-		public void K(string value) { realm = value ?? ""; }
-		public int Y() { return kdcPort; }
-		public void U(int value) { kdcPort = value; }
-		public void T(bool value) { autoRefresh = value; }
-		public int cf() { return maxAuthRetries; }
-		public void g(int value) { maxAuthRetries = value; }
+		public string GetKeytabFile() { return cacheFile.Length > 0 ? cacheFile : settings.ContainsKey("KeytabFile") ? settings["KeytabFile"] : ""; }
+		public string GetCacheFile() { return cacheFile; }
+		public void SetCacheFile(string value) { cacheFile = value ?? ""; }
+		public void SetPassword(string value) { password = value ?? ""; }
+		public void SetServicePrincipal(string spn) { servicePrincipal = spn ?? ""; }
+		public void SetUser(string value) { user = value ?? ""; }
+		public void SetKdcHost(string host) { kdcHost = host ?? ""; }
+		public void SetMutualAuth(bool mutual) { mutualAuth = mutual; }
+		public bool GetUseTcp() { return useTcp; }
+		public void SetUseTcp(bool value) { useTcp = value; }
+		public string GetTgsKdcHost() { return tgsKdcHost; }
+		public void SetTgsKdcHost(string value) { tgsKdcHost = value ?? ""; }
+		public int GetTgsKdcPort() { return tgsKdcPort; }
+		public void SetTgsKdcPort(int value) { tgsKdcPort = value; }
+		public string GetRealm() { return realm; }
+		public void SetRealm(string value) { realm = value ?? ""; }
+		public int GetKdcPort() { return kdcPort; }
+		public void SetKdcPort(int value) { kdcPort = value; }
+		public void SetAutoRefresh(bool value) { autoRefresh = value; }
+		public int GetMaxAuthRetries() { return maxAuthRetries; }
+		public void SetMaxAuthRetries(int value) { maxAuthRetries = value; }
 		/// <summary>The Negotiate token of the last ticket.</summary>
-		public byte[] I() { return token; }
+		public byte[] GetToken() { return token; }
 
 		/// <summary>Asks the KDC for a service ticket: not available in this build.</summary>
-		public Task cL() {
+		public Task RequestTicketAsync() {
 			string kdc = kdcHost.Length > 0 ? kdcHost : "(no KDC)";
 			throw new ApiException(161, "Kerberos authentication for " + servicePrincipal + " at " + kdc + ":" + kdcPort + " is not available: the internal Kerberos client is not part of this build.");
 		}

@@ -27,20 +27,20 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Name.</summary>
-		public string H() { return name; }
+		public string GetName() { return name; }
 		/// <summary>Value.</summary>
-		public string q() { return value; }
+		public string GetValue() { return value; }
 		/// <summary>Domain.</summary>
-		public string a() { return domain; }
+		public string GetDomain() { return domain; }
 		/// <summary>Path.</summary>
-		public string n() { return path; }
+		public string GetPath() { return path; }
 		/// <summary>Expiry date as the server sent it ("" for a session cookie).</summary>
-		public string U() { return expires; }
+		public string GetExpires() { return expires; }
 		/// <summary>Secure flag.</summary>
-		public bool e() { return secure; }
+		public bool IsSecure() { return secure; }
 
 		/// <summary>True while the cookie is still valid: a session cookie, or an expiry date not yet passed.</summary>
-		public bool T() {
+		public bool IsValid() {
 			if (expires.Length == 0) return true;
 			DateTime when;
 			if (!DateTime.TryParse(expires, CultureInfo.InvariantCulture, DateTimeStyles.AdjustToUniversal | DateTimeStyles.AssumeUniversal, out when)) return true;
@@ -48,7 +48,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Parses a Set-Cookie header value; null when it has no name.</summary>
-		public static Cookie v(string header) {
+		public static Cookie Parse(string header) {
 			if (header == null) return null;
 			string[] parts = header.Split(';');
 			int eq = parts[0].IndexOf('=');

@@ -33,7 +33,7 @@ namespace CloudStorage
 				this.cookieJar.Push(cookie);
 			}
 			// The cookie event fires even when the cookie was not stored.
-			this.LogRequest(cookie.H(), cookie.q(), cookie.a(), cookie.n(), cookie.U(), cookie.e());
+			this.LogRequest(cookie.GetName(), cookie.GetValue(), cookie.GetDomain(), cookie.GetPath(), cookie.GetExpires(), cookie.IsSecure());
 		}
 
 		public virtual void LogRequest(string name, string value, string domain, string path, string expires, bool secure)

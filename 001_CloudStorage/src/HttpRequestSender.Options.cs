@@ -509,72 +509,72 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.g().ToString();
+					 return this.frl.GetUseTcp().ToString();
 				}
-				this.frl.M(v.GetBool());
+				this.frl.SetUseTcp(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("KerberosCredentialsCacheFile"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.e();
+					 return this.frl.GetCacheFile();
 				}
-				this.frl.Y(v.GetValue());
+				this.frl.SetCacheFile(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSKDCHost"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.a();
+					 return this.frl.GetTgsKdcHost();
 				}
-				this.frl.S(v.GetValue());
+				this.frl.SetTgsKdcHost(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSKDCPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.W().ToString();
+					 return this.frl.GetTgsKdcPort().ToString();
 				}
-				this.frl.o(v.GetInt());
+				this.frl.SetTgsKdcPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosTGSRealm") || v.Matches("KerberosServiceRealm"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cj();
+					 return this.frl.GetRealm();
 				}
-				this.frl.K(v.GetValue());
+				this.frl.SetRealm(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("KerberosKDCPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.Y().ToString();
+					 return this.frl.GetKdcPort().ToString();
 				}
-				this.frl.U(v.GetInt());
+				this.frl.SetKdcPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosAutoRefreshToken"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cc().ToString();
+					 return this.frl.HasToken().ToString();
 				}
-				this.frl.T(v.GetBool());
+				this.frl.SetAutoRefresh(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("KerberosMaxAuthRetryCount"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.frl.cf().ToString();
+					 return this.frl.GetMaxAuthRetries().ToString();
 				}
-				this.frl.g(v.GetInt());
+				this.frl.SetMaxAuthRetries(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("KerberosGSSChecksum"))
@@ -597,7 +597,7 @@ namespace CloudStorage
 				// calls frl.M(true), the same setter KerberosUseTCP uses, so either value written
 				// here changes both of those settings.
 				this.frk = true;
-				this.frl.M(true);
+				this.frl.SetUseTcp(true);
 				await ((CharsetHolder)this.frl).J("IncludePAC=" + v.GetBool());
 			}
 			else if (v.Matches("KerberosIntermediateTGSCount"))

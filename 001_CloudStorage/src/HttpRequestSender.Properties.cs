@@ -247,7 +247,7 @@ namespace CloudStorage
 			}
 			else if (name.StartsWith("set-cookie", StringComparison.Ordinal))
 			{
-				Cookie cookie = Cookie.v(value);
+				Cookie cookie = Cookie.Parse(value);
 				// Set-Cookie values for which Cookie.v returns null are dropped.
 				if (cookie != null)
 					this.EnqueueRequest(cookie);
@@ -303,7 +303,7 @@ namespace CloudStorage
 			this.ProxySettings.authorizationValue = "";
 			// acceptHeader and referer survive only when connectionPool2 exists, its cc() holds
 			// and reuseSession is set.
-			if (!(this.connectionPool2 != null && this.connectionPool2.cc()) || !this.reuseSession)
+			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
 				this.acceptHeader = (this.referer = "");
 			this.authorization = "";
 			this.cookieJar.Clear();

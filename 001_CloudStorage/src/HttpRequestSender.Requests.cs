@@ -387,27 +387,27 @@ namespace CloudStorage
 						string spn = ((ChatSession)this).eG();
 						// Falls back to "HTTP/" plus foy when eG gives no SPN.
 						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
-						if (frk || !StringUtil2.IsNullOrEmpty(frl.S()))
+						if (frk || !StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()))
 						{
 							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
 							// an e value.
-							if (StringUtil2.IsNullOrEmpty(frl.S()) && StringUtil2.IsNullOrEmpty(frl.e()))
+							if (StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()) && StringUtil2.IsNullOrEmpty(frl.GetCacheFile()))
 							{
-								frl.C(acceptHeader);
+								frl.SetPassword(acceptHeader);
 							}
-							frl.x(spn);
-							frl.p(fpf);
+							frl.SetServicePrincipal(spn);
+							frl.SetUser(fpf);
 							if (!StringUtil2.IsNullOrEmpty(bjj))
 							{
-								frl.b(bjj);
+								frl.SetKdcHost(bjj);
 							}
 							else
 							{
-								frl.b(foy);
+								frl.SetKdcHost(foy);
 							}
-							frl.W(true);
-							await frl.cL();
-							fpg = StringUtil2.GetString(frl.I());
+							frl.SetMutualAuth(true);
+							await frl.RequestTicketAsync();
+							fpg = StringUtil2.GetString(frl.GetToken());
 						}
 						else
 						{

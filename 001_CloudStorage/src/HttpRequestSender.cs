@@ -235,7 +235,7 @@ namespace CloudStorage {
 			}
 			if ((object)connectionPool2 != null) {
 				// v() is called on the pool before it is disposed.
-				connectionPool2.v();
+				connectionPool2.ClearToken();
 				connectionPool2.Dispose();
 			}
 			if ((object)connectionPool != null) connectionPool.DetachTransport();
@@ -303,7 +303,7 @@ namespace CloudStorage {
 			var headerList = new ObjectList2();
 			for (int index = 0; index < cookieJar.Count; index++) {
 				var header = (Cookie) cookieJar[index];
-				if (header.T()) {
+				if (header.IsValid()) {
 					headerList.Push(header);
 				}
 			}

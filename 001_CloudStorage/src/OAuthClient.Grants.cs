@@ -211,7 +211,7 @@ namespace CloudStorage {
 			this.jwtAssertion = StringUtil2.EncodeString(14, CurrentSegment.GetText());
 
 			// iat is in seconds, derived from a millisecond clock value.
-			long IssuedAtSeconds = (PollEngine.Y().M()) / 1000;
+			long IssuedAtSeconds = (PollEngine.Now().ToUnixMilliseconds()) / 1000;
 			CurrentSegment = new TextBuilder();
 			OAuthClient.BeginJson(CurrentSegment);
 			OAuthClient.AddJsonString("iss", this.JwtIssuer, CurrentSegment);

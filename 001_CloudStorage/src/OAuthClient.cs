@@ -271,8 +271,8 @@ namespace CloudStorage {
         private async System.Threading.Tasks.Task PollUserStatus(int timeout)
         {
             PollEngine pollResult;
-            pollResult = new PollEngine().W(timeout);
-            while ((!this.waitOver && pollResult.I(PollEngine.Y()) > 0))
+            pollResult = new PollEngine().AddSeconds(timeout);
+            while ((!this.waitOver && pollResult.CompareTo(PollEngine.Now()) > 0))
             {
                 await this.k();
             }

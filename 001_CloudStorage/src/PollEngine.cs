@@ -22,27 +22,27 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Now.</summary>
-		public static PollEngine Y() {
+		public static PollEngine Now() {
 			return new PollEngine();
 		}
 
 		/// <summary>This time plus some seconds.</summary>
-		public PollEngine W(int seconds) {
+		public PollEngine AddSeconds(int seconds) {
 			return new PollEngine(time.AddSeconds(seconds));
 		}
 
 		/// <summary>Compares with another time: negative when earlier, 0 when equal, positive when later.</summary>
-		public int I(PollEngine other) {
+		public int CompareTo(PollEngine other) {
 			return time.CompareTo(other.time);
 		}
 
 		/// <summary>Milliseconds since 1970-01-01 UTC.</summary>
-		public long M() {
+		public long ToUnixMilliseconds() {
 			return (long)(time - Epoch).TotalMilliseconds;
 		}
 
 		/// <summary>The time written in a .NET format.</summary>
-		public string n(string format) {
+		public string Format(string format) {
 			return time.ToString(format, CultureInfo.InvariantCulture);
 		}
 	}

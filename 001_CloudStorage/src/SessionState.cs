@@ -9,15 +9,15 @@ namespace CloudStorage {
 		private string host = "";
 
 		/// <summary>True when the session can be resumed.</summary>
-		public bool n() { return Id != null && Id.Length > 0 && MasterSecret != null; }
+		public bool CanResume() { return Id != null && Id.Length > 0 && MasterSecret != null; }
 		/// <summary>True when the session is for a host.</summary>
-		public bool q(string serverName) { return string.Equals(host, serverName ?? "", StringComparison.OrdinalIgnoreCase); }
-		public byte[] H() { return Id; }
-		public byte[] q() { return MasterSecret; }
+		public bool IsForHost(string serverName) { return string.Equals(host, serverName ?? "", StringComparison.OrdinalIgnoreCase); }
+		public byte[] GetId() { return Id; }
+		public byte[] GetMasterSecret() { return MasterSecret; }
 		/// <summary>Sets the host the session is for.</summary>
-		public void H(string serverName) { host = serverName ?? ""; }
+		public void SetHost(string serverName) { host = serverName ?? ""; }
 		/// <summary>True when the server resumed this session (it echoed its id).</summary>
-		public bool U(byte[] sessionId) { return n() && StringUtil2.BytesEqual(Id, sessionId); }
+		public bool WasResumed(byte[] sessionId) { return CanResume() && StringUtil2.BytesEqual(Id, sessionId); }
 	}
 
 	/// <summary>A session as a server keeps it for resumption.</summary>
