@@ -62,10 +62,10 @@ namespace CloudStorage {
 		private FirewallView firewallView;
 		private Exception lastError;
 		private readonly SemaphoreSlim events = new SemaphoreSlim(0);
-		private readonly IListener bje;
+		private readonly IListener sessionListener;
 		/// <summary>The synchronization context that connected; events from another one are posted to it.</summary>
-		private object asz;
-		private readonly EventPoster bhe;
+		private object syncContext;
+		private readonly EventPoster eventPoster;
 		/// <summary>The firewall (proxy tunnel) settings; HttpRequestSender sets them from its proxy.</summary>
 		internal FirewallData firewallData = new FirewallData();
 		/// <summary>The state after the last connection event.</summary>
@@ -124,7 +124,7 @@ namespace CloudStorage {
 		}
 
 		public virtual void FireLog(int level, string message, string logType) {
-			if (bje != null) bje.Log(level, message, logType);
+			if (sessionListener != null) sessionListener.Log(level, message, logType);
 		}
 
 		// Events of the connection (on its threads): they change the state and wake the waiting pump.
@@ -148,7 +148,7 @@ namespace CloudStorage {
 
 		/// <summary>Data in of which count bytes are valid (bji); the buffer may be longer when mO is set.</summary>
 		internal void DeliverData(byte[] data, int count) {
-			bji = count;
+			validByteCount = count;
 			DeliverData(data);
 			events.Release();
 		}
@@ -451,7 +451,7 @@ namespace CloudStorage {
 			public void b(ApiException error) { Post(() => session.OnDisconnectedAsync(error)); }
 
 			private void Post(Func<Task> step) {
-				SynchronizationContext context = session.asz as SynchronizationContext;
+				SynchronizationContext context = session.syncContext as SynchronizationContext;
 				if (context == null) AsyncHelper.RunSync(step());
 				else context.Post(state => AsyncHelper.RunSync(step()), null);
 			}
@@ -517,7 +517,7 @@ namespace CloudStorage {
 		/// <summary>The streams handed to a transfer are closed when it ends.</summary>
 		internal bool eo() { return autoCloseStreams; }
 		/// <summary>The connection uses TLS (SSLStartMode is not "none").</summary>
-		internal bool en() { return sslStartMode != 3; }
+		internal bool UsesTls() { return sslStartMode != 3; }
 		/// <summary>The protocols that the TLS handshake agreed on (ALPN), comma-separated.</summary>
 		internal string b() { return alpnProtocols; }
 		internal void SetAlpnProtocols(string value) { alpnProtocols = value ?? ""; }

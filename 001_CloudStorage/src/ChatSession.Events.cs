@@ -10,9 +10,9 @@ namespace CloudStorage
             // When a current-session marker is set and differs from the one CollectionUtil.i()
             // returns, this callback belongs to a superseded session; the error goes to bhe and no
             // state or handler is touched.
-            if (this.asz != null && CollectionUtil.CurrentContext() != this.asz)
+            if (this.syncContext != null && CollectionUtil.CurrentContext() != this.syncContext)
             {
-                this.bhe.U(error);
+                this.eventPoster.U(error);
                 this.Xo();
                 return;
             }
@@ -37,21 +37,21 @@ namespace CloudStorage
 
         private async Task NotifyMessageAsync(int code, string text)
         {
-            if (this.bje != null)
-                this.bje.n(code, text);
+            if (this.sessionListener != null)
+                this.sessionListener.n(code, text);
         }
 
         private async Task NotifyStatusAsync(int code, string text)
         {
-            if (this.bje != null)
-                this.bje.C(code, text);
+            if (this.sessionListener != null)
+                this.sessionListener.C(code, text);
         }
 
         private async Task OnDisconnectedAsync(ApiException error)
         {
-            if (this.asz != null && CollectionUtil.CurrentContext() != this.asz)
+            if (this.syncContext != null && CollectionUtil.CurrentContext() != this.syncContext)
             {
-                this.bhe.b(error);
+                this.eventPoster.b(error);
                 this.Xo();
                 return;
             }
@@ -76,14 +76,14 @@ namespace CloudStorage
 
         private async Task NotifyUpdateAsync()
         {
-            if (this.bje != null)
-                this.bje.u();
+            if (this.sessionListener != null)
+                this.sessionListener.u();
         }
 
         private async Task SendBytesAsync(byte[] data, bool isReliable)
         {
-            if (this.bje != null)
-                this.bje.q(data, isReliable);
+            if (this.sessionListener != null)
+                this.sessionListener.q(data, isReliable);
         }
 
 

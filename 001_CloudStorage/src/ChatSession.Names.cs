@@ -14,30 +14,30 @@ namespace CloudStorage {
 		public void JA(int mode) { SetSslStartMode(mode); }
 		public int eJ() { return GetSslStartMode(); }
 		/// <summary>Connected (an HTTP/3 request sender is connected through its QUIC session).</summary>
-		public bool Am() { return IsConnected(); }
+		public bool HasConnection() { return IsConnected(); }
 		/// <summary>Connects to the remote host set by oA/ou.</summary>
 		public Task p() { return ConnectAsync(remoteHost, remotePort); }
 		/// <summary>The remote host's address.</summary>
 		public string tu() { return connection.GetHost(); }
 		/// <summary>Waits for and handles the next event of the connection.</summary>
-		public Task k() { return ProcessEventsAsync(); }
+		public Task HandleNextEventAsync() { return ProcessEventsAsync(); }
 		/// <summary>Data in is accepted (true) or held (false).</summary>
-		public Task oh(bool accept) { return SetFlagAsync(accept); }
-		public bool QC() { return flagValue; }
+		public Task AcceptDataAsync(bool accept) { return SetFlagAsync(accept); }
+		public bool IsAcceptingData() { return flagValue; }
 		/// <summary>Line mode and its terminator.</summary>
 		public void JB(bool lineMode) { SetLineMode(lineMode); }
 		public void oE(byte[] terminator) { SetLineTerminator(terminator); }
 		/// <summary>The most bytes delivered at once.</summary>
-		public int QP() { return limit > 0 ? limit : 65536; }
+		public int GetMaxDeliverySize() { return limit > 0 ? limit : 65536; }
 		public void oS(int size) { SetBufferSize(size); }
 		/// <summary>Sends bytes; mode 1 protocol text, 2 body data.</summary>
-		public Task d(byte[] data, int mode) { return J(data, 0, data == null ? 0 : data.Length, mode); }
+		public Task SendWholeAsync(byte[] data, int mode) { return J(data, 0, data == null ? 0 : data.Length, mode); }
 		/// <summary>Closes the connection (forced: waits until it is down).</summary>
 		public Task f(bool graceful, bool forced) { return CloseAsync(graceful, forced); }
 		/// <summary>The hosts reached without the proxy.</summary>
 		public string ek() { return GetProxySettings(); }
 		/// <summary>The TLS options (bit 4: no ALPN).</summary>
-		public int aws { get { return GetSslOptions(); } set { SetSslOptions(value); } }
+		public int SslOptions { get { return GetSslOptions(); } set { SetSslOptions(value); } }
 		/// <summary>Reads the next line (line mode) itself instead of handing it to the listener: waits for it, keeps
 		/// it as h and returns it; what follows is held until data in is accepted again (oh(true)).</summary>
 		public async Task<string> I(int timeout, string context) {
@@ -45,7 +45,7 @@ namespace CloudStorage {
 			lineWanted = true;
 			try {
 				await SetFlagAsync(true);
-				while (lineWanted && Am()) await ProcessEventsAsync();
+				while (lineWanted && HasConnection()) await ProcessEventsAsync();
 			}
 			finally {
 				lineWanted = false;
@@ -68,16 +68,16 @@ namespace CloudStorage {
 		}
 		/// <summary>The connection: its receive modes (yV receiving, yu byte count), a() waits for the writes, and
 		/// the queue streams send and pump through it.</summary>
-		internal ConnectionBase bgk { get { return connection; } }
+		internal ConnectionBase Connection { get { return connection; } }
 		/// <summary>Data in comes in the connection's receive buffer itself, of which bji bytes are valid.</summary>
-		internal bool mO;
+		internal bool dataInBuffer;
 		/// <summary>The valid bytes of the last data in.</summary>
-		internal int bji;
+		internal int validByteCount;
 		/// <summary>The host that Negotiate (Kerberos) authenticates to ("": the server's host).</summary>
 		internal string bjj = "";
 		/// <summary>The system's proxy list ("host:port" or "http=host:port;https=host:port"): Windows' Internet
 		/// Settings when the proxy is on there, else empty.</summary>
-		internal string bjf {
+		internal string SystemProxyList {
 			get {
 				try {
 					using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(@"Software\Microsoft\Windows\CurrentVersion\Internet Settings")) {

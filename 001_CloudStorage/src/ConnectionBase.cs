@@ -180,10 +180,10 @@ namespace CloudStorage {
 				// What arrived before the close is taken by the session before it hears of the close: while it
 				// holds data in, the close waits (at most the session's timeout).
 				long until = MonotonicClock.NowMilliseconds() + Math.Max(1, owner.GetTimeout()) * 1000L;
-				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.QC()) && MonotonicClock.NowMilliseconds() < until) await Task.Delay(10);
+				while (current == generation && heldCount > 0 && !(receiving && acceptData && owner.IsAcceptingData()) && MonotonicClock.NowMilliseconds() < until) await Task.Delay(10);
 				lock (receiveLock) {
 					Pump();
-					if (heldCount > 0 && receiving && acceptData && owner.QC() && !limitReached) {
+					if (heldCount > 0 && receiving && acceptData && owner.IsAcceptingData() && !limitReached) {
 						byte[] rest = StringUtil2.CopyOf(held, 0, heldCount);
 						heldCount = 0;
 						owner.DeliverData(rest, rest.Length);
@@ -217,7 +217,7 @@ namespace CloudStorage {
 				if (delivering) return;
 				delivering = true;
 				try {
-					while (receiving && acceptData && owner.QC() && heldCount > 0) {
+					while (receiving && acceptData && owner.IsAcceptingData() && heldCount > 0) {
 						int used = DeliverNext();
 						if (used == 0) break;
 						heldCount -= used;
@@ -256,7 +256,7 @@ namespace CloudStorage {
 				if (byteLimit == 0) limitReached = true;
 			}
 			// With mO the session takes the receive buffer itself, of which bji bytes are valid.
-			owner.DeliverData(owner.mO ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
+			owner.DeliverData(owner.dataInBuffer ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
 			return count;
 		}
 

@@ -12,8 +12,8 @@ if ((buffer == null || buffer.Length == 0) || count == 0)
     {
 try
     {
-await oh(false);
-bgk.yV(false);
+await AcceptDataAsync(false);
+Connection.yV(false);
 await f(false, false);
     }
 finally
@@ -32,26 +32,26 @@ ggs = null;
     }
 return 0;
     }
-if (! Am() && ggs == null)
+if (! HasConnection() && ggs == null)
     {
 string httpMethod = "GET";
 foi = 1;
 await T(httpMethod);
 await p();
 c = await Ln(httpMethod);
-await d(c, 1);
+await SendWholeAsync(c, 1);
 if (ggs == null)
     {
 S();
-ggs = new ReadBlockingStream(awr, bgk);
+ggs = new ReadBlockingStream(awr, Connection);
     }
     await v(true, 0L);
 // Loops until the response state is read once; foj is set to 1 after the first pass so the loop
 // cannot repeat.
-while (Am() && foj == 0) {
+while (HasConnection() && foj == 0) {
 fpn = await I(0, ew());
 foj = 1;
-await oh(true);
+await AcceptDataAsync(true);
 }
     }
 // Reads are served only from the blocking stream; the request above is sent once, when no stream

@@ -203,12 +203,12 @@ namespace CloudStorage
 				{
 					while (this.IsConnected() && ((WriteQueueStream)this.ggq).GetQueuedBytes() > 0L)
 					{
-						await ((ConnectionBase)this.bgk).a();
+						await ((ConnectionBase)this.Connection).a();
 					}
 					// A zero-length chunk followed by a blank line terminates an HTTP/1.1 chunked
 					// body.
 					await ((FormUploader)this).p("0\r\n\r\n", 1);
-					await ((ConnectionBase)this.bgk).a();
+					await ((ConnectionBase)this.Connection).a();
 					await this.HandleErrorAsync(null);
 					this.@or(false);
 					await this.f(false, false);
@@ -239,10 +239,10 @@ namespace CloudStorage
 				await this.SendHeadersAsync(method);
 				await this.p();
 				this.RequestBody = await this.DownloadBytesAsync(method);
-				await this.d(this.RequestBody, 1);
+				await this.SendWholeAsync(this.RequestBody, 1);
 				if (this.ggq == null)
 				{
-					this.ggq = new WriteQueueStream(this.awr, this.bgk);
+					this.ggq = new WriteQueueStream(this.awr, this.Connection);
 				}
 				this.@or(true);
 			}

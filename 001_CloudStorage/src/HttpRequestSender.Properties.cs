@@ -951,7 +951,7 @@ namespace CloudStorage
 
 		protected internal void FlushBuffer()
 		{
-			if (this.mO)
+			if (this.dataInBuffer)
 				this.outputBuffer.Reset();
 			else
 				this.outputBuffer.Reset();

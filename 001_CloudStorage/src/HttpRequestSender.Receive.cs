@@ -78,7 +78,7 @@ namespace CloudStorage
             BytesRead = fra.l();
             // When mO is off and the decoded count differs from the buffer length, fra.I() is used
             // instead of fra.a().
-            if (!mO && BodyBuffer.Length != BytesRead)
+            if (!dataInBuffer && BodyBuffer.Length != BytesRead)
             {
               BodyBuffer = fra.I();
             }
@@ -105,7 +105,7 @@ namespace CloudStorage
             {
               fqt.Put(BodyBuffer, 0, WriteLength);
             }
-            if (mO) { fro = BytesRead; }
+            if (dataInBuffer) { fro = BytesRead; }
             if (!fpr && BytesRead > 0)
             {
               await i(1, fon, BodyBuffer);
@@ -150,7 +150,7 @@ namespace CloudStorage
     public async global::System.Threading.Tasks.Task ProcessReceivedData(byte[] Buffer, bool DisposeStream)
     {
       // With mO set, bji gives the valid byte count and the buffer may be longer than that.
-      int BytesRead = mO ? bji : Buffer.Length;
+      int BytesRead = dataInBuffer ? validByteCount : Buffer.Length;
 
       // When both fpo and X are "2.0", fqf handles the data entirely and none of the states below
       // are used.
@@ -186,7 +186,7 @@ namespace CloudStorage
               {
                 fok = 0;
                 foj = 0;
-                await oh(false);
+                await AcceptDataAsync(false);
                 return;
               }
             }
@@ -242,13 +242,13 @@ namespace CloudStorage
               {
                 // A read never asks for more than QP() bytes. When fok is 1 and fom is below QP(),
                 // exactly fom bytes are requested so the read stops at the end of the body.
-                if ((fok == 1) && (fom < QP()))
+                if ((fok == 1) && (fom < GetMaxDeliverySize()))
                 {
                   await v(false, fom);
                 }
                 else
                 {
-                  await v(false, QP());
+                  await v(false, GetMaxDeliverySize());
                 }
               }
             }
@@ -370,7 +370,7 @@ namespace CloudStorage
                   {
                     Buffer = fra.a();
                     BytesRead = fra.l();
-                    if (!mO && Buffer.Length != BytesRead)
+                    if (!dataInBuffer && Buffer.Length != BytesRead)
                     {
                       Buffer = fra.I();
                     }
@@ -403,7 +403,7 @@ namespace CloudStorage
                   {
                     fqt.Put(Buffer, 0, ChunkBytes);
                   }
-                  if (mO) { fro = BytesRead; }
+                  if (dataInBuffer) { fro = BytesRead; }
                   if (!fpr && BytesRead > 0)
                   {
                     await i(1, fon, Buffer);
@@ -464,7 +464,7 @@ namespace CloudStorage
               foj = 3;
               await v(true, 0);
             }
-            else if (fom < QP())
+            else if (fom < GetMaxDeliverySize())
             {
               await v(false, fom);
             }
@@ -481,7 +481,7 @@ namespace CloudStorage
               fqu = new byte[2];
               await v(false, 2);
             }
-            else if (fom < QP())
+            else if (fom < GetMaxDeliverySize())
             {
               await v(false, fom);
             }
@@ -503,7 +503,7 @@ namespace CloudStorage
               fok = 2;
               await v(true, 0);
             }
-            else if (fom < QP())
+            else if (fom < GetMaxDeliverySize())
             {
               await v(false, fom);
             }

@@ -9,12 +9,12 @@ namespace CloudStorage
 	{
 		internal async Task SendAsync(bool flush, long byteCount)
 		{
-			bool completed = QC();
-			await oh(false);
+			bool completed = IsAcceptingData();
+			await AcceptDataAsync(false);
 			JB(flush);
 			oE(flush ? CharsetHolder.awe : CharsetHolder.awa);
-			bgk.yu((int)byteCount);
-			await oh(completed);
+			Connection.yu((int)byteCount);
+			await AcceptDataAsync(completed);
 		}
 
 		/// <summary>
@@ -119,7 +119,7 @@ namespace CloudStorage
 						{
 							SetPendingError(null);
 							g(fpe, true);
-							await k();
+							await HandleNextEventAsync();
 						}
 						return flags[0];
 					}
@@ -207,7 +207,7 @@ namespace CloudStorage
 						if (foi != 4)
 						{
 							await BuildAuthorizationAsync(true);
-							en();
+							UsesTls();
 						}
 						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
 						{
@@ -308,9 +308,9 @@ namespace CloudStorage
 					}
 					if (keepAlive)
 					{
-						while (Am() || (firewallData != null && firewallData.IsConnected()))
+						while (HasConnection() || (firewallData != null && firewallData.IsConnected()))
 						{
-							await k();
+							await HandleNextEventAsync();
 						}
 					}
 				}

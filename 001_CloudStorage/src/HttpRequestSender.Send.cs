@@ -15,7 +15,7 @@ namespace CloudStorage
 		{
 			fqz.Clear();
 			fqs.Reset();
-			if (!Am())
+			if (!HasConnection())
 			{
 				Lq(url);
 			}
@@ -30,8 +30,8 @@ namespace CloudStorage
 				url = fqn;
 			}
 
-			if (!((ChatSession)this).en()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
-			if (!Am())
+			if (!((ChatSession)this).UsesTls()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
+			if (!HasConnection())
 			{
 				await fqg.l();
 				WriteDebug("Remote Host IP: " + fqg.M(), "Info");
@@ -111,11 +111,11 @@ namespace CloudStorage
 				else { if (fou) FireStartTransfer(0); }
 
 				WriteVerbose("Request Sent", "Info");
-				await oh(true);
+				await AcceptDataAsync(true);
 				// Keeps reading until foj reaches 4 or the connection drops.
-				while (Am() && foj != 4)
+				while (HasConnection() && foj != 4)
 				{
-					await k();
+					await HandleNextEventAsync();
 				}
 			}
 			catch (Exception ex)
@@ -178,7 +178,7 @@ namespace CloudStorage
 							WriteDebug("\r\n", "RequestBody");
 						}
 
-						await d(CharsetHolder.awe, 1);
+						await SendWholeAsync(CharsetHolder.awe, 1);
 					}
 				}
 			}
@@ -246,10 +246,10 @@ namespace CloudStorage
 		{
 			try
 			{
-				bgk.yV(true);
+				Connection.yV(true);
 				foj = 0;
 				await v(true, 0L);
-				while (Am() && foj == 0)
+				while (HasConnection() && foj == 0)
 				{
 					WriteVerbose("Response Received", "Info");
 					fpn = await I(0, ew());
@@ -269,10 +269,10 @@ namespace CloudStorage
 						JB(false);
 						await V(StringUtil2.ToCharsetBytes(fpn + "\r\n", ew()), false);
 						oE(CharsetHolder.awa);
-						await oh(true);
-						while (Am() && foj == 2)
+						await AcceptDataAsync(true);
+						while (HasConnection() && foj == 2)
 						{
-							await k();
+							await HandleNextEventAsync();
 						}
 
 						throw new ApiException(163, "Http protocol error. Cannot parse response code in \"" + ((ChatSession)this).h + "\".");
@@ -282,10 +282,10 @@ namespace CloudStorage
 					fqs.Reset();
 					fqz.Clear();
 					foj = 1;
-					await oh(true);
-					while (Am() && foj == 1)
+					await AcceptDataAsync(true);
+					while (HasConnection() && foj == 1)
 					{
-						await k();
+						await HandleNextEventAsync();
 					}
 				}
 
@@ -295,9 +295,9 @@ namespace CloudStorage
 				}
 
 				// Waits until foj is 3, or until foi is 3 and foj is 2.
-				while (Am() && !(foj == 3 || (foi == 3 && foj == 2)))
+				while (HasConnection() && !(foj == 3 || (foi == 3 && foj == 2)))
 				{
-					await k();
+					await HandleNextEventAsync();
 				}
 
 				if (foj != 3 && (foi != 3 || foj != 2))
@@ -327,8 +327,8 @@ namespace CloudStorage
 			}
 			finally
 			{
-				await oh(false);
-				bgk.yV(false);
+				await AcceptDataAsync(false);
+				Connection.yV(false);
 				int responseCode = -1;
 				try
 				{

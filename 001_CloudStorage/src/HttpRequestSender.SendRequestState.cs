@@ -52,7 +52,7 @@ internal partial class HttpRequestSender : FormUploader
             Owner.fpv = "";
             Owner.fqz .Clear();
             Owner.fqs.Reset();
-            if (!Owner.Am())
+            if (!Owner.HasConnection())
             {
                 Owner.Lq(Method);
             }
@@ -72,7 +72,7 @@ internal partial class HttpRequestSender : FormUploader
                 return;
             }
 
-            if (!Owner.Am())
+            if (!Owner.HasConnection())
             {
                 await Owner.p();
                 Owner.WriteDebug("Remote Host IP: " + Owner.tu(), "Info");
@@ -94,7 +94,7 @@ internal partial class HttpRequestSender : FormUploader
             PendingException = null;
             try
             {
-                await Owner.d(Owner.c, 1);
+                await Owner.SendWholeAsync(Owner.c, 1);
                 if (Owner.fos) Owner.@or(true);
                 BytesSent = 0;
                 // When compression is active the chunk count from eQ is used as the upload size;
@@ -247,7 +247,7 @@ internal partial class HttpRequestSender : FormUploader
         {
             owner.fqz.Clear();
             owner.fqs.Reset();
-            if (!owner.Am())
+            if (!owner.HasConnection())
             {
                 owner.Lq(requestUrl);
             }
@@ -258,9 +258,9 @@ internal partial class HttpRequestSender : FormUploader
 
             if (owner.fqn.Length > 0) { requestUrl = owner.fqn; }
 
-            if (!owner.Am())
+            if (!owner.HasConnection())
             {
-                if (!SecureChannel.AlpnSupported) owner.aws = owner.aws | 4;
+                if (!SecureChannel.AlpnSupported) owner.SslOptions = owner.SslOptions | 4;
                 try
                 {
                     await owner.p();
@@ -271,7 +271,7 @@ internal partial class HttpRequestSender : FormUploader
                 {
                     // Masking with ~4 clears only that one flag and leaves the other bits of aws
                     // unchanged.
-                    owner.aws = owner.aws & ~4;
+                    owner.SslOptions = owner.SslOptions & ~4;
                 }
             }
 
@@ -297,7 +297,7 @@ internal partial class HttpRequestSender : FormUploader
             else
             {
                 // With no ALPN result, HTTP/2 is assumed only when frj is set and en() is false.
-                if (owner.frj && !((ChatSession)owner).en())
+                if (owner.frj && !((ChatSession)owner).UsesTls())
                 {
                     negotiatedHttp2 = true;
                 }
@@ -308,7 +308,7 @@ internal partial class HttpRequestSender : FormUploader
             if (!negotiatedHttp2)
             {
                 if (!owner.fri) throw new ApiException(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
-                if (((ChatSession)owner).en()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
+                if (((ChatSession)owner).UsesTls()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
                 // The version is set to "1.1" before W so that the fallback request is sent as
                 // HTTP/1.1.
                 owner.X = "1.1";
@@ -383,11 +383,11 @@ internal partial class HttpRequestSender : FormUploader
                 }
 
                 owner.WriteVerbose("Request Sent", "Info");
-                await owner.oh(true);
+                await owner.AcceptDataAsync(true);
                 // Loops on k until the connection closes or foj reaches gbr.
-                while (owner.Am() && owner.foj != ResponsePhases.Complete)
+                while (owner.HasConnection() && owner.foj != ResponsePhases.Complete)
                 {
-                    await owner.k();
+                    await owner.HandleNextEventAsync();
                 }
 
                 requestBody = null;

@@ -217,7 +217,7 @@ namespace CloudStorage {
 			// cookieJar, ExtraHeaders or ProxySettings see stale objects after a Reset, because
 			// those are replaced with new instances.
 			if (connectionPool == null) connectionPool = new Http2ClientSession(this);
-			AsyncHelper.RunSync(this.oh(false));
+			AsyncHelper.RunSync(this.AcceptDataAsync(false));
 			ggw = 80;
 			ResetConnection();
 			connectionPool2 = new ConnectionPool(eventListener,awr,this);
@@ -376,10 +376,10 @@ namespace CloudStorage {
 		{
 			string proxyList;
 			NtlmToken tokenizer;
-			if (!ProxyData.HasProxyList(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.SystemProxyList)) {
 				return "";
 			}
-			proxyList = ProxyData.GetProxyListText(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
 			while (tokenizer.q()) {
 				string entry = tokenizer.I();
@@ -410,10 +410,10 @@ namespace CloudStorage {
 			string proxyList;
 			NtlmToken tokenizer;
 			int result;
-			if (!ProxyData.HasProxyList(this.bjf)) {
+			if (!ProxyData.HasProxyList(this.SystemProxyList)) {
 				return 0;
 			}
-			proxyList = ProxyData.GetProxyListText(this.bjf);
+			proxyList = ProxyData.GetProxyListText(this.SystemProxyList);
 			tokenizer = new NtlmToken(proxyList,";");
 			result = 0;
 			while (tokenizer.q()) {

@@ -132,7 +132,7 @@ namespace CloudStorage {
 				if (this.BrowserResponseTimeout > 0) this.browserDeadline = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.timeoutUnitMs;
 				// The wait ends when the listener stops or hef is set.
 				while (this.webServer.x() && !this.waitOver) {
-					await this.k();
+					await this.HandleNextEventAsync();
 					await this.webServer.k();
 					if (this.waitOver)
 					{
@@ -262,7 +262,7 @@ namespace CloudStorage {
 					this.webServer.J(true);
 					if (this.BrowserResponseTimeout > 0) this.browserDeadline = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.timeoutUnitMs;
 					while (this.webServer.x() && !this.waitOver) {
-						await this.k();
+						await this.HandleNextEventAsync();
 						await this.webServer.k();
 						if (this.waitOver)
 						{

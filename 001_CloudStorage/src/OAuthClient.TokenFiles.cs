@@ -37,7 +37,7 @@ namespace CloudStorage {
           } catch (Exception) {
           }
         }
-        await k();
+        await HandleNextEventAsync();
       }
       // The generic "already locked" message is used only when no create attempt failed with its
       // own reason.
@@ -70,7 +70,7 @@ namespace CloudStorage {
             unlockError = ApiException.ErrorMessage(caughtError);
           }
         }
-        await k();
+        await HandleNextEventAsync();
       }
       if (unlockError == null) {
         unlockError = "Unlocking file '" + filePath + "' failed.";

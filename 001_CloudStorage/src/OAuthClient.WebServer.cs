@@ -258,7 +258,7 @@ namespace CloudStorage
 
 			while (!this.td())
 			{
-				await this.client.k();
+				await this.client.HandleNextEventAsync();
 				await this.ReapIdleConnectionsAsync(20);
 			}
 

@@ -274,7 +274,7 @@ namespace CloudStorage {
             pollResult = new PollEngine().AddSeconds(timeout);
             while ((!this.waitOver && pollResult.CompareTo(PollEngine.Now()) > 0))
             {
-                await this.k();
+                await this.HandleNextEventAsync();
             }
         }
 
