@@ -21,7 +21,7 @@ namespace CloudStorage {
 
         public async Task NotifyTransferAsync(int index, long offset, byte[] data) {
             lastTransferred = offset;
-            FireTransfer(index, offset, ggv[index].C(offset), data);
+            FireTransfer(index, offset, transferCounters[index].C(offset), data);
         }
 
         public async Task FireTransfer(int count, byte[] buffer) {

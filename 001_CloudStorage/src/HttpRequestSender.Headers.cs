@@ -161,7 +161,7 @@ header.Append("; ").Append(iK(cookieIndex).ToString());
 header.Append("\r\n");
 }
 Lg(header);
-bool hasBody = (postData != null && postData.Length > 0) || ggq != null || (base.k != null && base.k.Length > 0);
+bool hasBody = (postData != null && postData.Length > 0) || uploadStream != null || (base.k != null && base.k.Length > 0);
 // Methods 2 and 5 always get body headers, even with no body, so servers see a length.
 if (hasBody || foi == 2 || foi == 5)
     {

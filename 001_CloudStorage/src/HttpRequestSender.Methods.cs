@@ -201,7 +201,7 @@ namespace CloudStorage
 			{
 				try
 				{
-					while (this.IsConnected() && ((WriteQueueStream)this.ggq).GetQueuedBytes() > 0L)
+					while (this.IsConnected() && ((WriteQueueStream)this.uploadStream).GetQueuedBytes() > 0L)
 					{
 						await ((ConnectionBase)this.Connection).a();
 					}
@@ -218,13 +218,13 @@ namespace CloudStorage
 					// Close errors are ignored so the stream reference is still cleared.
 					try
 					{
-						this.ggq.Close();
+						this.uploadStream.Close();
 					}
 					catch (Exception)
 					{
 					}
 					// Cleared so the next data call builds a fresh queue stream.
-					this.ggq = null;
+					this.uploadStream = null;
 				}
 				return;
 			}
@@ -240,13 +240,13 @@ namespace CloudStorage
 				await this.p();
 				this.RequestBody = await this.DownloadBytesAsync(method);
 				await this.SendWholeAsync(this.RequestBody, 1);
-				if (this.ggq == null)
+				if (this.uploadStream == null)
 				{
-					this.ggq = new WriteQueueStream(this.awr, this.Connection);
+					this.uploadStream = new WriteQueueStream(this.awr, this.Connection);
 				}
 				this.@or(true);
 			}
-			((WriteQueueStream)this.ggq).Write(buffer, offset, count);
+			((WriteQueueStream)this.uploadStream).Write(buffer, offset, count);
 		}
 	}
 }

@@ -13,10 +13,10 @@ namespace CloudStorage {
 	internal partial class HttpRequestSender {
 		/// <summary>Progress of one direction (0 upload, 1 download): the total size, and the percentage done.</summary>
 		internal sealed class TransferCounter {
-			public long J;
-			public long TotalBytes { get { return J; } set { J = value; } }
+			public long total;
+			public long TotalBytes { get { return total; } set { total = value; } }
 			/// <summary>Percent of J that done is (0 when the total is not known).</summary>
-			public int C(long done) { return J <= 0 ? 0 : (int)Math.Min(100L, done * 100L / J); }
+			public int C(long done) { return total <= 0 ? 0 : (int)Math.Min(100L, done * 100L / total); }
 		}
 
 		// State that only the short names reach.
@@ -50,10 +50,10 @@ namespace CloudStorage {
 		private byte[] fqu = new byte[2];
 		private bool frg;
 		private bool uploadStreaming;
-		private IAuthMethod ggq;
+		private IAuthMethod uploadStream;
 		private IAuthMethod ggs;
 		private long ggu;
-		protected internal readonly TransferCounter[] ggv = { new TransferCounter(), new TransferCounter() };
+		protected internal readonly TransferCounter[] transferCounters = { new TransferCounter(), new TransferCounter() };
 		private long lastTransferred;
 		private IAuthMethod ownedTarget;
 		private string authorizationString = "";
@@ -90,8 +90,8 @@ namespace CloudStorage {
 		private bool fqb { get { return keepConnection; } set { keepConnection = value; } }
 		private bool fqc { get { return keepDigestState; } set { keepDigestState = value; } }
 		private DigestAuth fqd { get { return digestAuth; } }
-		private Http2ClientSession fqf { get { return connectionPool; } }
-		private Http3Connection fqg { get { return http3Session; } }
+		private Http2ClientSession Http2Session { get { return connectionPool; } }
+		private Http3Connection Http3Session { get { return http3Session; } }
 		private int fqh { get { return port; } }
 		private string fql { get { return contentType2; } }
 		private string fqn { get { return requestMethod; } }
@@ -109,7 +109,7 @@ namespace CloudStorage {
 		private bool frf { get { return allowSameUrl; } set { allowSameUrl = value; } }
 		private bool frh { get { return isHeadRequest; } set { isHeadRequest = value; } }
 		private ConnectionPool frl { get { return connectionPool2; } }
-		private int frn { get { return connectionCount; } }
+		private int LogLevel { get { return httpLogLevel; } }
 		private string fow { get { return proxyUrl; } }
 		private string fox { get { return host; } }
 		private string foy { get { return serverHost; } }
@@ -145,11 +145,11 @@ namespace CloudStorage {
 		private byte[] RequestHeaderBytes { get { return RequestBody; } set { RequestBody = value; } }
 		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
 		private ContentDecoder PostDataCompression { get { return chunkReader; } }
-		private IAuthMethod UploadStream { get { return ggq; } }
+		private IAuthMethod UploadStream { get { return uploadStream; } }
 		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).X; } }
 		private string AttachedFile { get { return base.k; } }
 		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
-		private TransferCounter[] TransferStats { get { return ggv; } }
+		private TransferCounter[] TransferStats { get { return transferCounters; } }
 		private byte[] PostData { get { return postData; } }
 		private ByteBuffer3 UploadSink { get { return RequestStream; } }
 		private bool FireEmptyTransfers { get { return trackProgress; } }
@@ -299,12 +299,12 @@ namespace CloudStorage {
 
 		/// <summary>True when the request carries a body: post data, an upload stream or an attached file.</summary>
 		protected internal bool HasRequestBody() {
-			return postData.Length > 0 || ggq != null || !StringUtil2.IsNullOrEmpty(base.k);
+			return postData.Length > 0 || uploadStream != null || !StringUtil2.IsNullOrEmpty(base.k);
 		}
 
 		/// <summary>The size of the upload stream or attached file (0 when unknown).</summary>
 		private long GetUploadLength() {
-			if (ggq != null) return ggq.uB();
+			if (uploadStream != null) return uploadStream.uB();
 			if (!StringUtil2.IsNullOrEmpty(base.k)) {
 				try {
 					return new System.IO.FileInfo(base.k).Length;
@@ -505,9 +505,9 @@ namespace CloudStorage {
 		private Task v(bool lineMode, long count) { return SendAsync(lineMode, count); }
 
 		/// <summary>The upload stream (in place of AttachedFile).</summary>
-		protected internal async Task l(IAuthMethod source) { ggq = source; }
+		protected internal async Task l(IAuthMethod source) { uploadStream = source; }
 		protected internal Task K(IAuthMethod source) { return l(source); }
-		protected internal void Y(IAuthMethod source) { ggq = source; }
+		protected internal void Y(IAuthMethod source) { uploadStream = source; }
 		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
 		protected internal void W(IAuthMethod target) { ((FormUploader)this).r(target); }
 		protected internal IAuthMethod x() { return ResponseTarget; }

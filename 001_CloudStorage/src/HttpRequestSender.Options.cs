@@ -399,7 +399,7 @@ namespace CloudStorage
 				this.frd = v.GetInt();
 				// The chunk size is stored in frd and also pushed to fqf, so later changes must
 				// keep the two in step.
-				this.fqf.x(this.frd);
+				this.Http2Session.x(this.frd);
 				return "";
 			}
 			else if (v.Matches("AllowIdenticalRedirectURL"))
@@ -481,9 +481,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.T();
+					 return this.Http2Session.T();
 				}
-				this.fqf.g(v.GetValue());
+				this.Http2Session.g(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("UseInternalKerberos"))
@@ -718,9 +718,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.q().ToString();
+					 return this.Http2Session.q().ToString();
 				}
-				this.fqf.b(v.GetInt());
+				this.Http2Session.b(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ReuseDigest"))
@@ -736,9 +736,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqf.b().ToString();
+					 return this.Http2Session.b().ToString();
 				}
-				this.fqf.e(v.GetInt());
+				this.Http2Session.e(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("FallBackToHttpProxy"))
@@ -753,15 +753,15 @@ namespace CloudStorage
 			else if (v.Matches("Http3EnableQUICLogs"))
 			{
 				// This throws error 702 when fqg is null, on reads as well as writes.
-				if (this.fqg == null)
+				if (this.Http3Session == null)
 				{
 					throw new ApiException(702, "Please set HTTPVersion to 3 before using the feature.");
 				}
 				if (v.IsQuery())
 				{
-					 return this.fqg.e().ToString();
+					 return this.Http3Session.e().ToString();
 				}
-				this.fqg.K(v.GetBool());
+				this.Http3Session.K(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("UseProxyAutoConfigURL"))
@@ -781,7 +781,7 @@ namespace CloudStorage
 				{
 					return await this.qL(v);
 				}
-				return await this.fqg.D(v);
+				return await this.Http3Session.D(v);
 			}
 			return "";
 		}

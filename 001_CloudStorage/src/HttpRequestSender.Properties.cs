@@ -43,17 +43,17 @@ namespace CloudStorage
 				{
 					this.requestCount = 1;
 					this.emptyBytes = CharsetHolder.awa;
-					if (((ChatSession)this).X && this.ggq != null)
+					if (((ChatSession)this).X && this.uploadStream != null)
 					{
 						try
 						{
-							this.ggq.CloseStream();
+							this.uploadStream.CloseStream();
 						}
 						catch (System.IO.IOException)
 						{
 						}
 					}
-					this.ggq = null;
+					this.uploadStream = null;
 				}
 				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.Cookies, this.Cookies.IndexOf(' ') + 1) + ".";
 				// 407 gets its own code 157 so proxy failures can be told apart.
@@ -214,7 +214,7 @@ namespace CloudStorage
 				try
 				{
 					this.contentLength = this.ParseNumber(value.Trim(), 10);
-					this.ggv[1].J = this.contentLength;
+					this.transferCounters[1].total = this.contentLength;
 					this.ResponseSize = 1; // Content-Length
 				}
 				catch (ApiException ex)
@@ -936,14 +936,14 @@ namespace CloudStorage
 
 		public override int GetLogLevel()
 		{
-			return this.connectionCount;
+			return this.httpLogLevel;
 		}
 
 		public override void SetLogLevel(int level)
 		{
-			this.connectionCount = level;
+			this.httpLogLevel = level;
 			// Level 2 or higher also turns on Kerberos packet logging in connectionPool2.
-			if (this.connectionCount >= 2)
+			if (this.httpLogLevel >= 2)
 				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=true"));
 			else
 				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=false"));
@@ -1019,7 +1019,7 @@ namespace CloudStorage
 		{
 			// Levels are 1 info, 2 verbose and 3 error. A message passes only when its level is at
 			// most connectionCount, so errors appear only at log level 3.
-			if (level > this.connectionCount)
+			if (level > this.httpLogLevel)
 				return;
 			this.FireLog(level, message, category);
 		}
@@ -1031,7 +1031,7 @@ namespace CloudStorage
 			{
 				// Logging failures are swallowed so they never affect response handling, which
 				// base has already done.
-				if (this.connectionCount >= 1)
+				if (this.httpLogLevel >= 1)
 					this.Log(this.BytesToLogString(data), "FirewallResponse");
 			}
 			catch (System.Exception)

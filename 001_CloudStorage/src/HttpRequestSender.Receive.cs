@@ -14,7 +14,7 @@ namespace CloudStorage
         string HeaderValue = (string)((ObjectList2)Input)[1];
         byte[] HeaderBytes = StringUtil2.GetBytes(HeaderName + ":" + HeaderValue);
         fqs.PutAll(HeaderBytes).Put(CharsetHolder.awe);
-        if (frn >= 3) { WriteDebug(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
+        if (LogLevel >= 3) { WriteDebug(StringUtil2.RawString(HeaderBytes), "ResponseHeaders"); }
         K(HeaderName, HeaderValue);
         HeaderName = null;
         HeaderValue = null;
@@ -83,7 +83,7 @@ namespace CloudStorage
               BodyBuffer = fra.I();
             }
           }
-          if (frn >= 3)
+          if (LogLevel >= 3)
           {
             WriteDebug(StringUtil2.RawPrefix(BodyBuffer, BytesRead), "ResponseBody");
           }
@@ -156,7 +156,7 @@ namespace CloudStorage
       // are used.
       if (fpo.Equals("2.0") && X.Equals("2.0"))
       {
-        await fqf.H(Buffer, BytesRead, DisposeStream);
+        await Http2Session.H(Buffer, BytesRead, DisposeStream);
         return;
       }
 
@@ -263,7 +263,7 @@ namespace CloudStorage
                 try
                 {
                   string ChunkLine = StringUtil2.RawText(Buffer, 0, BytesRead).Trim();
-                  if (frn >= 3)
+                  if (LogLevel >= 3)
                   {
                     WriteDebug(ChunkLine, "ResponseBody");
                   }
@@ -387,7 +387,7 @@ namespace CloudStorage
                 // decoding.
                 fon = fon + FinalSize;
                 Q = Q + Buffer.Length;
-                if (frn >= 3)
+                if (LogLevel >= 3)
                 {
                   WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }
@@ -439,7 +439,7 @@ namespace CloudStorage
                 }
                 fon = fon + BytesRead;
                 Q = Q + BytesRead;
-                if (frn >= 3)
+                if (LogLevel >= 3)
                 {
                   WriteDebug(StringUtil2.RawPrefix(Buffer, BytesRead), "ResponseBody");
                 }

@@ -28,7 +28,7 @@ namespace CloudStorage
 			{
 				try
 				{
-					IAuthMethod body = ggq;
+					IAuthMethod body = uploadStream;
 					bool shouldDispose = ((ChatSession)this).X;
 					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
 					{

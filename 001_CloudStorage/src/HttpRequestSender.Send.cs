@@ -33,8 +33,8 @@ namespace CloudStorage
 			if (!((ChatSession)this).UsesTls()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
 			if (!HasConnection())
 			{
-				await fqg.l();
-				WriteDebug("Remote Host IP: " + fqg.M(), "Info");
+				await Http3Session.l();
+				WriteDebug("Remote Host IP: " + Http3Session.M(), "Info");
 			}
 
 			bool uploading = false;
@@ -50,10 +50,10 @@ namespace CloudStorage
 					uploadSize = GetUploadLength() + postData.Length;
 				}
 
-				ObjectList2 headers = await fqg.x(fox, url, frb ? fow : foz);
+				ObjectList2 headers = await Http3Session.x(fox, url, frb ? fow : foz);
 				// Taken just after the headers are built so the catch path and the later cleanup
 				// use the same id. It stays -1 if header building throws.
-				requestId = fqg.S();
+				requestId = Http3Session.S();
 				c = await Ln(url);
 				string headerText = "";
 				for (int i = 0; i < headers.Count; i += 2)
@@ -63,44 +63,44 @@ namespace CloudStorage
 
 				c = awn.Encode(headerText);
 				WriteDebug("Sending Headers", "Info");
-				if (frn >= 3)
+				if (LogLevel >= 3)
 				{
 					headerText = dL(headerText);
 					WriteDebug(headerText, "RequestHeaders");
 				}
 
 				// A chunked upload from ggq counts as uploading even when no size is known.
-				uploading = uploadSize > 0L || (fos && ggq != null);
+				uploading = uploadSize > 0L || (fos && uploadStream != null);
 				// The last argument marks the header frame as ending the request only when no body
 				// follows.
-				await fqg.I(requestId, headers, !uploading);
+				await Http3Session.I(requestId, headers, !uploading);
 				if (uploading)
 				{
 					WriteVerbose("Upload Size: " + uploadSize, "Info");
-					ggv[0].J = uploadSize;
+					transferCounters[0].total = uploadSize;
 					ggu = 0L;
 					if (fpe.Length == 0 || fou) FireStartTransfer(0);
 					if (postData.Length > 0)
 					{
 						WriteVerbose("Preparing PostData", "Info");
-						await fqg.M(requestId, new BufferInputStream(postData), true);
+						await Http3Session.M(requestId, new BufferInputStream(postData), true);
 					}
 
-					if (ggq != null)
+					if (uploadStream != null)
 					{
-						await fqg.M(requestId, ggq, ((ChatSession)this).X);
+						await Http3Session.M(requestId, uploadStream, ((ChatSession)this).X);
 						if (((ChatSession)this).X)
 						{
 							// ggq is dropped only when X says the stream was handed over for
 							// disposal, so a stream that is kept can be reused.
-							ggq = null;
+							uploadStream = null;
 						}
 					}
 					else if (((FormUploader)this).k != null && ((FormUploader)this).k.Length > 0)
 					{
 						try
 						{
-							await fqg.M(requestId, new StreamAdapter(new FileUploadStream(((FormUploader)this).k)), true);
+							await Http3Session.M(requestId, new StreamAdapter(new FileUploadStream(((FormUploader)this).k)), true);
 						}
 						catch (IOException ex)
 						{
@@ -120,7 +120,7 @@ namespace CloudStorage
 			}
 			catch (Exception ex)
 			{
-				fqg.n();
+				Http3Session.n();
 				throw new ApiException(ex);
 			}
 
@@ -129,10 +129,10 @@ namespace CloudStorage
 				// Skipped when the id was never assigned.
 				if (requestId >= 0)
 				{
-					await fqg.W(requestId);
+					await Http3Session.W(requestId);
 				}
 
-				if (!foo) await fqg.I();
+				if (!foo) await Http3Session.I();
 				a();
 			}
 			finally
@@ -156,7 +156,7 @@ namespace CloudStorage
 				{
 					if (fos)
 					{
-						if (frn >= 3)
+						if (LogLevel >= 3)
 						{
 							WriteDebug(StringUtil2.HexOf(count) + "\r\n", "RequestBody");
 						}
@@ -165,7 +165,7 @@ namespace CloudStorage
 						await ((FormUploader)this).p(StringUtil2.HexOf(count) + "\r\n", 1);
 					}
 
-					if (frn >= 3)
+					if (LogLevel >= 3)
 					{
 						WriteDebug(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
 					}
@@ -173,7 +173,7 @@ namespace CloudStorage
 					await ((ChatSession)this).J(buffer, 0, count, 2);
 					if (fos)
 					{
-						if (frn >= 3)
+						if (LogLevel >= 3)
 						{
 							WriteDebug("\r\n", "RequestBody");
 						}
@@ -211,15 +211,15 @@ namespace CloudStorage
 				WriteVerbose("Sending Body", "Info");
 				int count = 0;
 				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
-				byte[] buffer = new byte[fqf.C()];
+				byte[] buffer = new byte[Http2Session.C()];
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
-					if (frn >= 3)
+					if (LogLevel >= 3)
 					{
 						WriteDebug(StringUtil2.RawString(StringUtil2.Encode(8, buffer, 0, count, true)), "RequestBody");
 					}
 
-					await fqf.H(buffer, 0, count, false);
+					await Http2Session.H(buffer, 0, count, false);
 				}
 			}
 			catch (Exception ex)

@@ -46,7 +46,7 @@ internal partial class HttpRequestSender : FormUploader
         {
             // Counters and per request text are reset first so that nothing from an earlier
             // request carries over.
-            Owner.ggv[1].J = 0L;
+            Owner.transferCounters[1].total = 0L;
             Owner.fpn = "";
             Owner.fpu =  "";
             Owner.fpv = "";
@@ -85,7 +85,7 @@ internal partial class HttpRequestSender : FormUploader
             // the unaltered headers.
             Owner.c = Owner.awn.Encode(ResponseText);
             Owner.WriteDebug("Sending Headers", "Info");
-            if (Owner.frn >= 3)
+            if (Owner.LogLevel >= 3)
             {
                 ResponseText = Owner.dL(ResponseText);
                 Owner.WriteDebug(ResponseText, "RequestHeaders");
@@ -119,7 +119,7 @@ internal partial class HttpRequestSender : FormUploader
                 if (BytesSent > 0 || (Owner.fos && ResponseText.Contains("Transfer-Encoding: chunked")))
                 {
                     Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
-                    Owner.ggv [0].J = BytesSent;
+                    Owner.transferCounters [0].total = BytesSent;
                     Owner.ggu = 0;
                     // Transfer events fire only when fpe is empty, unless fou forces them.
                     if (Owner.fpe.Length == 0 || Owner.fou)
@@ -141,14 +141,14 @@ internal partial class HttpRequestSender : FormUploader
                             await Owner.D(new BufferInputStream(Owner.postData), "PostData", true);
                         }
 
-                        if (Owner.ggq != null)
+                        if (Owner.uploadStream != null)
                         {
                             // The upload stream is released only when X is true, so a stream that
                             // is not closed here stays attached to the owner for reuse.
-                            await Owner.D(Owner.ggq, "UploadStream", ((ChatSession)Owner).X);
+                            await Owner.D(Owner.uploadStream, "UploadStream", ((ChatSession)Owner).X);
                             if (((ChatSession)Owner).X)
                             {
-                                Owner.ggq = null;
+                                Owner.uploadStream = null;
                             }
                         }
                         else if (((FormUploader)Owner).k != null && ((FormUploader)Owner).k.Length > 0)
@@ -265,7 +265,7 @@ internal partial class HttpRequestSender : FormUploader
                 {
                     await owner.p();
                     owner.WriteDebug("Remote Host IP: " + owner.tu(), "Info");
-                    if (owner.foo) owner.fqf.mk();
+                    if (owner.foo) owner.Http2Session.mk();
                 }
                 finally
                 {
@@ -321,9 +321,9 @@ internal partial class HttpRequestSender : FormUploader
             uploadPending = false;
             try
             {
-                if (!owner.fqf.I())
+                if (!owner.Http2Session.I())
                 {
-                    await owner.fqf.mm();
+                    await owner.Http2Session.mm();
                 }
 
                 if (owner.fos) owner.@or(true);
@@ -337,14 +337,14 @@ internal partial class HttpRequestSender : FormUploader
                 requestBody = responseStream;
                 responseStream = null;
                 // The second argument is true only when there is no body to upload.
-                await owner.fqf.U(requestBody, uploadSize == 0 && !(owner.fos && owner.ggq != null));
+                await owner.Http2Session.U(requestBody, uploadSize == 0 && !(owner.fos && owner.uploadStream != null));
                 // An upload also counts as pending for a chunked upload stream of unknown size,
                 // where uploadSize is zero.
-                uploadPending = uploadSize > 0 || (owner.fos && owner.ggq != null);
+                uploadPending = uploadSize > 0 || (owner.fos && owner.uploadStream != null);
                 if (uploadPending)
                 {
                     owner.WriteVerbose("Upload Size: "  + uploadSize, "Info");
-                    owner.ggv [0].J = uploadSize;
+                    owner.transferCounters [0].total = uploadSize;
                     owner.ggu = 0;
                     if (owner.fpe.Length == 0 || owner.fou)
                     {
@@ -357,12 +357,12 @@ internal partial class HttpRequestSender : FormUploader
                         await owner.W(new BufferInputStream(owner.postData), "PostData", true);
                     }
 
-                    if (owner.ggq != null)
+                    if (owner.uploadStream != null)
                     {
-                        await owner.W(owner.ggq, "UploadStream", ((ChatSession)owner).X);
+                        await owner.W(owner.uploadStream, "UploadStream", ((ChatSession)owner).X);
                         if (((ChatSession)owner).X)
                         {
-                            owner.ggq = null;
+                            owner.uploadStream = null;
                         }
                     }
                     else if (((FormUploader)owner).k != null && ((FormUploader)owner).k.Length > 0)
@@ -375,7 +375,7 @@ internal partial class HttpRequestSender : FormUploader
                     }
 
                     // The empty write with the final flag set ends the request body.
-                    await owner.fqf.H(null, 0, 0, true);
+                    await owner.Http2Session.H(null, 0, 0, true);
                 }
                 else
                 {
@@ -392,12 +392,12 @@ internal partial class HttpRequestSender : FormUploader
 
                 requestBody = null;
             }
-            catch (Exception caught_e) {failure = caught_e;owner.fqf.mg();throw new ApiException(failure);}
+            catch (Exception caught_e) {failure = caught_e;owner.Http2Session.mg();throw new ApiException(failure);}
 
             try
             {
-                await owner.fqf.mO();
-                if (!owner.foo) owner.fqf.mk();
+                await owner.Http2Session.mO();
+                if (!owner.foo) owner.Http2Session.mk();
                 owner.a();
             }
             finally
@@ -434,7 +434,7 @@ internal partial class HttpRequestSender : FormUploader
                 // through iz.
                 if (owner.fpo.Equals("3.0"))
                 {
-                    await owner.fqg.r(useAlternate);
+                    await owner.Http3Session.r(useAlternate);
                 }
                 else
                 {

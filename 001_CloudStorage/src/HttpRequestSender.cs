@@ -105,7 +105,7 @@ namespace CloudStorage {
 		private bool isBasicAuth = false;
 		private ConnectionPool connectionPool2 = null;
 		private string fileName = "";
-		private int connectionCount = 1;
+		private int httpLogLevel = 1;
 		private int sessionId = 0;
 		private bool sendProxyInfo = true;
 		private bool isCertCallbackSet = false;
@@ -221,7 +221,7 @@ namespace CloudStorage {
 			ggw = 80;
 			ResetConnection();
 			connectionPool2 = new ConnectionPool(eventListener,awr,this);
-			connectionCount = 1;
+			httpLogLevel = 1;
 			sessionId = 0;
 		}
 		public override void ResetState()

@@ -758,7 +758,7 @@ namespace CloudStorage {
     }
 
     protected internal void CreateLocalFile() {
-      if (ggv[1].J == 0L) {
+      if (transferCounters[1].total == 0L) {
         try {
           new FileInfo(this.GetLocalFilePath()).x();
         }
@@ -1156,7 +1156,7 @@ namespace CloudStorage {
               ProgressTotal = -1L;
             }
             else {
-              ProgressTotal = ggv[1].J;
+              ProgressTotal = transferCounters[1].total;
               if (ProgressAbsolute) ProgressTotal += StartByte;
             }
           }
