@@ -37,7 +37,7 @@ namespace CloudStorage {
    W(fileName,"FileName must be specified when calling this method.",true);
    TextBuffer2 request = new TextBuffer2();
    W("b2_start_large_file",request);
-   ((ClientBase)this).K();
+   ((ClientBase)this).StartNewRequest();
    await dud.Lq();
    await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
    await ((ClientBase)this).WriteJsonStringAsync("fileName",fileName);
@@ -58,7 +58,7 @@ namespace CloudStorage {
    W(bucketId,"BucketId must be specified when calling this method.",true);
    TextBuffer2 request = new TextBuffer2();
    W("b2_update_bucket",request);
-   ((ClientBase)this).K();
+   ((ClientBase)this).StartNewRequest();
    await dud.Lq();
    await ((ClientBase)this).WriteJsonStringAsync("accountId",cwb.e());
    await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
@@ -107,7 +107,7 @@ namespace CloudStorage {
    await a(cwp,false);
    // A second request is built and sent only when S() reports true after the first response is
    // read.
-   if(((ClientBase)this).S()){
+   if(((ClientBase)this).IsResponseTrue()){
     TextBuffer2 secondRequest = new TextBuffer2();
     ce(secondRequest);
     await Gs(secondRequest);

@@ -12,7 +12,7 @@ namespace CloudStorage {
             W(fileName, "DestFileName must be specified when calling this method.", true);
             TextBuffer2 request = new TextBuffer2();
             W("b2_copy_file", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
             await WriteJsonPropertyAsync("destinationBucketId", destinationBucketId, 2);
@@ -43,7 +43,7 @@ namespace CloudStorage {
             W(multipartFileId, "MultipartFileId must be specified when calling this method.", true);
             TextBuffer2 request = new TextBuffer2();
             W("b2_copy_part", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("sourceFileId", sourceFileId);
             await WriteJsonStringAsync("largeFileId", multipartFileId);
@@ -64,7 +64,7 @@ namespace CloudStorage {
             // The capabilities string is split on commas, so "readFiles,writeFiles" yields a
             // two-item list.
             this.a(capabilities, ",", capabilityList);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("accountId", cwb.e());
             await H("capabilities", capabilityList, 2);
@@ -91,7 +91,7 @@ namespace CloudStorage {
             if (GetLength(bucketType) == 0) bucketType = "allPrivate";
             TextBuffer2 request = new TextBuffer2();
             W("b2_create_bucket", request);
-            K();
+            StartNewRequest();
             await dud.Lq();
             await WriteJsonStringAsync("accountId", cwb.e());
             await WriteJsonStringAsync("bucketName", bucketName);

@@ -323,7 +323,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
         finishRequest = new global::CloudStorage.TextBuffer2();
         BuildApiUrl("b2_finish_large_file", finishRequest);
 
-        base.K();
+        base.StartNewRequest();
 
         await dud.Lq();
         await base.WriteJsonStringAsync("fileId", fileId);

@@ -154,7 +154,7 @@ namespace CloudStorage
             base.SelectPath("/json/buckets");
             // The listing is filtered by bucket id, so an empty result means the bucket does not
             // exist.
-            if(base.C() == 0) throw new ApiException(600, "Server Error [not_found]: Bucket not found.");
+            if(base.GetChildCount() == 0) throw new ApiException(600, "Server Error [not_found]: Bucket not found.");
             // Earlier results are cleared before the matched bucket is read, so only this bucket
             // remains afterward.
             cwf.Clear();

@@ -156,7 +156,7 @@ namespace CloudStorage
             if (authorizationToken_.Length == 0) 
             {
                 await AuthorizeAccountAsync();
-                C();
+                GetChildCount();
             }
         }
 

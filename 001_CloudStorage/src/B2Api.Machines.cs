@@ -1289,7 +1289,7 @@ namespace CloudStorage {
 					int count = 0;
 					if (c.ResponseJson.HasXPath(path)) {
 						c.SelectPath(path);
-						count = c.C();
+						count = c.GetChildCount();
 					}
 					for (int index = 1; index <= count; index++) {
 						string item = path + "/[" + index + "]";
@@ -1481,7 +1481,7 @@ namespace CloudStorage {
 				string path = "/json/buckets";
 				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					BucketEntry bucket = new BucketEntry(c.Text(item + "/bucketId"), c.Text(item + "/bucketName"), c.Text(item + "/bucketType"), c.Number(item + "/revision"));
 					c.cwd.Add(bucket);
@@ -1532,7 +1532,7 @@ namespace CloudStorage {
 				string path = "/json/files";
 				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					UploadEvents file = new UploadEvents();
 					await c.FetchApiResult(item, file);
@@ -1633,7 +1633,7 @@ namespace CloudStorage {
 				string path = "/json/parts";
 				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					string item = path + "/[" + index + "]";
 					PartInfo2 part = new PartInfo2((int)c.Number(item + "/partNumber"), c.Text(item + "/contentSha1"), c.Number(item + "/contentLength"),
 						c.Number(item + "/uploadTimestamp"), c.Text(item + "/contentMd5"));

@@ -169,7 +169,7 @@ namespace CloudStorage {
 			string path = "/json/keys";
 			if (!ResponseJson.HasXPath(path)) return Task.FromResult(0);
 			SelectPath(path);
-			for (int count = C(), index = 1; index <= count; index++) {
+			for (int count = GetChildCount(), index = 1; index <= count; index++) {
 				string item = path + "/[" + index + "]";
 				KeyInfo key = new KeyInfo();
 				key.e(Text(item + "/applicationKeyId"));
@@ -177,7 +177,7 @@ namespace CloudStorage {
 				StringList2 capabilities = new StringList2();
 				if (ResponseJson.HasXPath(item + "/capabilities")) {
 					SelectPath(item + "/capabilities");
-					for (int c = C(), i = 1; i <= c; i++) { X(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
+					for (int c = GetChildCount(), i = 1; i <= c; i++) { SelectChild(item + "/capabilities", i); capabilities.Add(GetResponseText()); }
 				}
 				TextBuffer2 joined = new TextBuffer2();
 				WriteJoinedValues(capabilities, ",", joined);

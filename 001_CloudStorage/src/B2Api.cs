@@ -756,10 +756,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		base.SelectPath(path);
 		// The count comes from base.C() after base.v(path) and is read once. Index runs 1-based
 		// from 1 to count inclusive, and a count of 0 runs no passes.
-		for (int count = base.C(), index = 1; !(index > count); index++) {
+		for (int count = base.GetChildCount(), index = 1; !(index > count); index++) {
 			// X(path, index) comes first in each pass. The entry and the event both use q() and
 			// I() as read after that call.
-			this.X(path, index);
+			this.SelectChild(path, index);
 			// A null entries list only skips collecting; events still fire when shouldFire is
 			// true.
 			if (entries != null) {

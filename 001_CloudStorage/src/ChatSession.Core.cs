@@ -73,7 +73,7 @@ namespace CloudStorage {
 
 		// The short names of the connection state, the stream flag, the connect timeout and the last reply.
 		internal int U { get { return connectionState; } set { connectionState = value; } }
-		internal bool X { get { return autoCloseStreams; } set { autoCloseStreams = value; } }
+		internal bool AutoCloseStreams { get { return autoCloseStreams; } set { autoCloseStreams = value; } }
 		public int n() { return connectTimeout; }
 		public void g(string reply) { lastReply = reply ?? ""; }
 		public string GetLastReply() { return lastReply; }

@@ -1014,7 +1014,7 @@ namespace CloudStorage
 						// S() decides whether the response gets a follow-up read. ce prepares the
 						// buffer and Gs fills it. When S() is false, the last awaited step is
 						// a(eok).
-						hasQuery = ((ClientBase)this.owner).S();
+						hasQuery = ((ClientBase)this.owner).IsResponseTrue();
 						if (hasQuery)
 						{
 							this.queryBuilder = new TextBuffer2();

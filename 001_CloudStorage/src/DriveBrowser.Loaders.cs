@@ -160,7 +160,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).C();
+      count = ((ClientBase)this).GetChildCount();
       // Elements are addressed with 1-based indexes, from 1 through the count read from
       // /json/value.
       for(index = 1;index<=count;index++)
@@ -216,7 +216,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).C();
+      count = ((ClientBase)this).GetChildCount();
       for(index = 1;index<=count;index++)
       {
         item = new ItemSink();

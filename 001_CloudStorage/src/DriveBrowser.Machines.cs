@@ -313,7 +313,7 @@ namespace CloudStorage {
 				else
 					Owner.H("createUploadSession", "", Sink.Path(), requestBuffer);
 				Owner.Ij();
-				((ClientBase)Owner).K();
+				((ClientBase)Owner).StartNewRequest();
 				await Owner.JsonBody.BeginObjectAsync();
 				await Owner.JsonBody.WriteNameAsync("item");
 				await Owner.JsonBody.BeginObjectAsync();

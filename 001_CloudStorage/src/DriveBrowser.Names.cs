@@ -169,7 +169,7 @@ namespace CloudStorage {
 			await ResolveRootIdAsync(id);
 			X(copy ? "copy" : "", "", url);
 			Ij();
-			((ClientBase)this).K();
+			((ClientBase)this).StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await JsonBody.WriteNameAsync("parentReference");
 			await JsonBody.BeginObjectAsync();

@@ -99,7 +99,7 @@ namespace CloudStorage {
                 headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Item.ETag() });
             H("", Item.Id(), Item.Path(), responseBuffer);
             Ij();
-            ((ClientBase)this).K();
+            ((ClientBase)this).StartNewRequest();
             await JsonBody.BeginObjectAsync();
 
             await JsonBody.WritePropertyAsync("@microsoft.graph.conflictBehavior", conflictBehavior.GetText(), 2);

@@ -59,7 +59,7 @@ namespace CloudStorage{
 						{
 							case 0:
 								hasEmailAddress = found;
-								if (hasEmailAddress) { permissionRecord.SetEnabled(client.v()); }
+								if (hasEmailAddress) { permissionRecord.SetEnabled(client.IsSelectedTrue()); }
 								break;
 							case 1:
 								hasDisplayName = found;
@@ -129,7 +129,7 @@ namespace CloudStorage{
 						((ClientBase)Owner).SelectPath(Query.GetText());
 						// The count is read once, so items appended later are not visited; a count
 						// of zero stores nothing and raises no event.
-						RevisionCount = ((ClientBase)Owner).C();
+						RevisionCount = ((ClientBase)Owner).GetChildCount();
 						Index = 0;
 					}
 					while (resuming || Index < RevisionCount)
@@ -308,7 +308,7 @@ namespace CloudStorage{
 						Query = new TextBuffer2();
 						Query.Set("/json/files");
 						((ClientBase)Owner).SelectPath(Query.GetText());
-						FileCount = ((ClientBase)Owner).C();
+						FileCount = ((ClientBase)Owner).GetChildCount();
 						Index = 0;
 					}
 					while (resuming || Index < FileCount)

@@ -65,7 +65,7 @@ namespace CloudStorage
 			about.Clear();
 			if (await TrySelectAsync("/json/canCreateDrives"))
 			{
-				about.SetCanCreateDrives(v());
+				about.SetCanCreateDrives(IsSelectedTrue());
 			}
 			if (await TrySelectAsync("/json/storageQuota/usageInDrive"))
 			{

@@ -46,7 +46,7 @@ namespace CloudStorage {
 				// POST files/{id}/copy; the result is the new file's id.
 				DriveClient c = X;
 				c.RequireResourceId(S, "Must specify a resource Id when calling this method.", true);
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
 				await c.WriteJsonPropertyAsync("name", o, 2);
 				if (c.GetLength(b) > 0) {
@@ -103,7 +103,7 @@ namespace CloudStorage {
 				// the new folder's id.
 				DriveClient c = m;
 				c.RequireName(een, "Must specify a folder name when calling this method.");
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
 				await c.WriteJsonStringAsync("name", een);
 				await c.WriteJsonStringAsync("mimeType", "application/vnd.google-apps.folder");
@@ -161,7 +161,7 @@ namespace CloudStorage {
 				// POST drives; the result is the new drive's id.
 				DriveClient c = C;
 				c.RequireName(eep, "Must specify a shared drive name when calling this method.");
-				c.K();
+				c.StartNewRequest();
 				c.RequestJson.StartObject(null);
 				await c.WriteJsonStringAsync("name", eep);
 				c.RequestJson.EndObject();
@@ -1256,7 +1256,7 @@ namespace CloudStorage {
 				TextBuffer2 type = new TextBuffer2();
 				c.WriteRoleName(Source.GetWidth(), role);
 				c.WritePermissionTypeName(Source.GetHeight(), type);
-				c.K();
+				c.StartNewRequest();
 				c.SetQueryParameter("supportsAllDrives", "true");
 				c.v(c.domainAdminAccess, "useDomainAdminAccess", "true");
 				switch (Source.GetLevel()) {
@@ -1682,7 +1682,7 @@ namespace CloudStorage {
 				string path = "/json/changes";
 				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					UploadOptions change = new UploadOptions();
 					await c.ApplyFileInfoAsync(path + "/[" + index + "]", change);
 					c.changes.Add(change);
@@ -1780,7 +1780,7 @@ namespace CloudStorage {
 				string path = "/json/permissions";
 				if (!c.ResponseJson.HasXPath(path)) return;
 				c.SelectPath(path);
-				for (int count = c.C(), index = 1; index <= count; index++) {
+				for (int count = c.GetChildCount(), index = 1; index <= count; index++) {
 					UploadWindow permission = new UploadWindow();
 					await c.SaveMetadataAsync(path + "/[" + index + "]", permission);
 					c.permissionList.Add(permission);

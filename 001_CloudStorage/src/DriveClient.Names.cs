@@ -100,7 +100,7 @@ namespace CloudStorage {
 		private Task<bool> JsonPathExists(string path) { return TrySelectAsync(path); }
 		private Task<bool> HasJsonValue(string path, string suffix) { return TrySelectAsync(path, suffix); }
 		private string GetSelectedText() { return GetResponseText(); }
-		private bool ReadBoolValue() { return v(); }
+		private bool ReadBoolValue() { return IsSelectedTrue(); }
 		private bool HasResponseContent() { return responseTarget.Length() > 0; }
 		private void GetResponseText(TextBuffer2 output) { output.Set(responseTarget.GetText()); }
 		/// <summary>The answer of a custom request goes into the JSON reader.</summary>

@@ -7,7 +7,7 @@ namespace CloudStorage {
 		  async Task RetrieveItemAsync(string path, UploadRequest record) {
 		    if (await TrySelectAsync(path, "/copyRequiresWriterPermission")) {
 		      // The stored flag is the inverse of the value read.
-		      record.SetReady(!v());
+		      record.SetReady(!IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/createdTime")) {
 		      record.SetUrl(GetResponseText());
@@ -54,10 +54,10 @@ namespace CloudStorage {
 		      parentsPath.Set(path);
 		      parentsPath.Append("/parents");
 		      StringList2 parents = new StringList2();
-		      int parentCount = C();
+		      int parentCount = GetChildCount();
 		      // Runs from 1 through parentCount inclusive; a count of zero leaves the list empty.
 		      for (int m = 1; !(m > parentCount); m++) {
-		        X(parentsPath.GetText(), m);
+		        SelectChild(parentsPath.GetText(), m);
 		        parents.Add(GetResponseText());
 		      }
 		      I(parents, ",", parentsPath);
@@ -73,13 +73,13 @@ namespace CloudStorage {
 		      record.SetPosition(GetResponseLong());
 		    }
 		    if (await TrySelectAsync(path, "/starred")) {
-		      record.SetPaused(v());
+		      record.SetPaused(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/trashed")) {
-		      record.SetDone(v());
+		      record.SetDone(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/viewedByMe")) {
-		      record.SetCanceled(v());
+		      record.SetCanceled(IsSelectedTrue());
 		    }
 		    if (await TrySelectAsync(path, "/webViewLink")) {
 		      record.SetError(GetResponseText());
@@ -90,7 +90,7 @@ namespace CloudStorage {
 		    TextBuffer2 drivePath = new TextBuffer2();
 		    drivePath.Set("/json/drives");
 		    SelectPath(drivePath.GetText());
-		    int driveCount = C();
+		    int driveCount = GetChildCount();
 		    for (int index = 0; index < driveCount; index++) {
 		      var drive = new ChunkStatus();
 		      // The path is rebuilt from "/json/drives" on every pass because one buffer serves

@@ -6,7 +6,7 @@ namespace CloudStorage
 {
     internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICertificateHolder, ICloudClient {
         public async Task GetMetadataAsync(string path, UploadPlan options) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("path", path);
             await WriteJsonBooleanAsync("include_deleted", ProgressAbsolute);
@@ -16,7 +16,7 @@ namespace CloudStorage
         }
 
         public async Task MoveOrCopyAsync(string fromPath, string toPath, bool allowShared) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             await WriteJsonStringAsync("from_path", fromPath);
             await WriteJsonStringAsync("to_path", toPath);
@@ -28,7 +28,7 @@ namespace CloudStorage
         }
 
         public async Task CommitUploadSessionAsync(string folderPath, string cursor, long sinceTicks, TextBuffer2 buffer) {
-            K();
+            StartNewRequest();
             await JsonBody.BeginObjectAsync();
             // The cursor and commit objects are opened only when committing a session, and the
             // extra close further down must run under this same condition or the JSON body is left

@@ -15,7 +15,7 @@ namespace CloudStorage
             TextBuffer2 modeText = new TextBuffer2();
             bool isContinuation = false;
 
-            ((ClientBase)this).K();
+            ((ClientBase)this).StartNewRequest();
             await JsonBody.BeginObjectAsync();
             switch (mode)
             {
@@ -130,7 +130,7 @@ namespace CloudStorage
                 // Revision listings are single-shot and carry no cursor, so only modes 0, 1 and 3
                 // read has_more and cursors.
                 bool hasMore = await TrySelectAsync("/json/has_more");
-                bool morePages = ((hasMore) && (v()));
+                bool morePages = ((hasMore) && (IsSelectedTrue()));
                 switch (mode)
                 {
                     case 0:

@@ -31,17 +31,17 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
       bool flag = !isFile;
       if (flag)
         flag = await TrySelectAsync(path, "/sharing_info/traverse_only");
-      if (flag && v()) {
+      if (flag && IsSelectedTrue()) {
         entry.SetIndex(2);
       } else {
         flag = !isFile;
         if (flag)
           flag = await TrySelectAsync(path, "/sharing_info/no_access");
-        if (flag && v()) {
+        if (flag && IsSelectedTrue()) {
           entry.SetIndex(3);
         } else {
           if (await TrySelectAsync(path, "/sharing_info/read_only") != false &&
-          v())
+          IsSelectedTrue())
             entry.SetIndex(1);
         }
       }
@@ -80,7 +80,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   private async System.Threading.Tasks.Task LoadSharedLinksAsync() {
     TextBuffer2 linkPath = new TextBuffer2();
     SelectPath("/json/links");
-    int count = C();
+    int count = GetChildCount();
     // Link indexes start at 1 in the JSON path syntax, so the loop runs from 1 to count.
     for (int i = 1; i <= count; i++) {
       ChunkInfo link = new ChunkInfo();
@@ -98,7 +98,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     link.SetChunkIndex(CompareNames("file", GetResponseText()) == 0 ? 0 : 1);
 
     if (await TrySelectAsync(path, "/link_permissions/can_revoke") != false)
-      link.SetIsLast(v());
+      link.SetIsLast(IsSelectedTrue());
 
     if (await TrySelectAsync(path, "/expires") != false)
       link.SetName(GetResponseText());

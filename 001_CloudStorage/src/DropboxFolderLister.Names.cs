@@ -61,11 +61,11 @@ namespace CloudStorage {
 		private void SetLatestCursor(string value) { latestCursor.Set(value); }
 		private void SetContinueCursor(string value) { continueCursor.Set(value); }
 		private void SetSearchCursor(string value) { searchCursor.Set(value); }
-		private bool ReadBool() { return S(); }
+		private bool ReadBool() { return IsResponseTrue(); }
 		private string ReadText() { return GetResponseText(); }
 		private string GetText() { return GetResponseText(); }
 		private long GetLong() { return GetResponseLong(); }
-		private int ChildCount() { return C(); }
+		private int ChildCount() { return GetChildCount(); }
 		private int Compare(string a, string b) { return CompareNames(a, b); }
 		private int LengthOf(string value) { return GetLength(value); }
 		private Task<bool> HasPathAsync(string path) { return TrySelectAsync(path); }

@@ -9,7 +9,7 @@ namespace CloudStorage
 		{
 			TextBuffer2 request = new TextBuffer2();
 			ValidatePath("Resource", folderPath, true, true, true, false, false, request);
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
 			await WriteJsonPropertyAsync("parent_rev", updateRevision.GetText(), 2);
@@ -29,7 +29,7 @@ namespace CloudStorage
 			if (isFolder && !allowFolderDownloads)
 				throw new ApiException(607, "The AllowDownloadFolders configuration setting must be enabled before attempting to download a folder resource.");
 			bool exportRequired = !isFolder && GetLength(options.GetKind()) > 0;
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
 			// Format, mode and size go into the argument JSON only for a non-folder when dvz is 1,
@@ -119,7 +119,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			url.Set("https://api.dropboxapi.com/2/files/list_folder");
 			url.Append("/get_latest_cursor");
-			base.K();
+			base.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await WriteJsonStringAsync("path", request.GetText());
 			await base.WriteJsonBooleanAsync("recursive", recurseSubfolders);

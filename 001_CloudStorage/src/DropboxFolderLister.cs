@@ -713,7 +713,7 @@ namespace CloudStorage {
             this.owner.ValidatePath("NewFolderPath", this.folderPath, true, true, false, false, false, this.pathRequest);
             return this.owner.BuildRequestAsync(this.pathRequest);
           case 1:
-            ((ClientBase)this.owner).K();
+            ((ClientBase)this.owner).StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 2:
             return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
@@ -810,7 +810,7 @@ namespace CloudStorage {
             // Visibility 2 needs a password. The check runs right after path validation and before
             // any body step, so error 202 leaves nothing sent.
             if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
-            ((ClientBase)this.owner).K();
+            ((ClientBase)this.owner).StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 1:
             return this.owner.WriteJsonStringAsync("path", this.linkRequest.GetText());

@@ -146,7 +146,7 @@ namespace CloudStorage {
 		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
 		private ContentDecoder PostDataCompression { get { return chunkReader; } }
 		private IAuthMethod UploadStream { get { return uploadStream; } }
-		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).X; } }
+		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).AutoCloseStreams; } }
 		private string AttachedFile { get { return base.k; } }
 		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
 		private TransferCounter[] TransferStats { get { return transferCounters; } }

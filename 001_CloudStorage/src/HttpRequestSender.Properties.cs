@@ -43,7 +43,7 @@ namespace CloudStorage
 				{
 					this.requestCount = 1;
 					this.emptyBytes = CharsetHolder.awa;
-					if (((ChatSession)this).X && this.uploadStream != null)
+					if (((ChatSession)this).AutoCloseStreams && this.uploadStream != null)
 					{
 						try
 						{

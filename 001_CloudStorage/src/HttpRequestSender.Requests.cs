@@ -29,7 +29,7 @@ namespace CloudStorage
 				try
 				{
 					IAuthMethod body = uploadStream;
-					bool shouldDispose = ((ChatSession)this).X;
+					bool shouldDispose = ((ChatSession)this).AutoCloseStreams;
 					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
 					{
 						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));

@@ -88,8 +88,8 @@ namespace CloudStorage
 
 					if (uploadStream != null)
 					{
-						await Http3Session.M(requestId, uploadStream, ((ChatSession)this).X);
-						if (((ChatSession)this).X)
+						await Http3Session.M(requestId, uploadStream, ((ChatSession)this).AutoCloseStreams);
+						if (((ChatSession)this).AutoCloseStreams)
 						{
 							// ggq is dropped only when X says the stream was handed over for
 							// disposal, so a stream that is kept can be reused.

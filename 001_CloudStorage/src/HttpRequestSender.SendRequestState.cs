@@ -145,8 +145,8 @@ internal partial class HttpRequestSender : FormUploader
                         {
                             // The upload stream is released only when X is true, so a stream that
                             // is not closed here stays attached to the owner for reuse.
-                            await Owner.D(Owner.uploadStream, "UploadStream", ((ChatSession)Owner).X);
-                            if (((ChatSession)Owner).X)
+                            await Owner.D(Owner.uploadStream, "UploadStream", ((ChatSession)Owner).AutoCloseStreams);
+                            if (((ChatSession)Owner).AutoCloseStreams)
                             {
                                 Owner.uploadStream = null;
                             }
@@ -359,8 +359,8 @@ internal partial class HttpRequestSender : FormUploader
 
                     if (owner.uploadStream != null)
                     {
-                        await owner.W(owner.uploadStream, "UploadStream", ((ChatSession)owner).X);
-                        if (((ChatSession)owner).X)
+                        await owner.W(owner.uploadStream, "UploadStream", ((ChatSession)owner).AutoCloseStreams);
+                        if (((ChatSession)owner).AutoCloseStreams)
                         {
                             owner.uploadStream = null;
                         }

@@ -98,13 +98,13 @@ namespace CloudStorage {
 
 			// this is the number of items in the result page
 			SelectPath("/json/Results");
-			resultCount = C();
+			resultCount = GetChildCount();
 
 			// advance the search offset while partial results remain, otherwise reset it
 			SelectPath("/json/PartialResults");
 			// While partial results remain, the skip grows by the page size, e.g. 50 then 100;
 			// otherwise the next search starts from zero.
-			if (v())
+			if (IsSelectedTrue())
 			{
 				searchSkip = searchSkip + resultCount;
 			}

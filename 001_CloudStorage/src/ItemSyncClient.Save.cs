@@ -74,14 +74,14 @@ namespace CloudStorage
         link.SetExpirationDate(GetResponseText());
 
       if (await t(itemId, "IsViewOnly"))
-        link.SetViewOnly(v());
+        link.SetViewOnly(IsSelectedTrue());
 
       if (await t(itemId, "MaxDownloads"))
         link.SetMaxDownloads(GetResponseLong());
 
       // This key is a nested path under itemId rather than a top-level entry.
       if (await t(itemId, "Settings/NotifyOnUse"))
-        link.SetNotifyOnUse(v());
+        link.SetNotifyOnUse(IsSelectedTrue());
 
       if (await t(itemId, "TotalDownloads"))
         link.SetTotalDownloads(GetResponseLong());
@@ -99,28 +99,28 @@ namespace CloudStorage
       TextBuffer2 valueBuilder = new TextBuffer2();
 
       if (await t(itemId, "CanUpload"))
-        permission.SetCanUpload(v());
+        permission.SetCanUpload(IsSelectedTrue());
 
       if (await t(itemId, "CanDownload"))
-        permission.SetCanDownload(v());
+        permission.SetCanDownload(IsSelectedTrue());
 
       if (await t(itemId, "CanView"))
-        permission.SetCanView(v());
+        permission.SetCanView(IsSelectedTrue());
 
       if (await t(itemId, "CanDelete"))
-        permission.SetCanDelete(v());
+        permission.SetCanDelete(IsSelectedTrue());
 
       if (await t(itemId, "CanManagePermissions"))
-        permission.SetCanManagePermissions(v());
+        permission.SetCanManagePermissions(IsSelectedTrue());
 
       if (await t(itemId, "NotifyOnDownload"))
-        permission.SetNotifyOnDownload(v());
+        permission.SetNotifyOnDownload(IsSelectedTrue());
 
       if (await t(itemId, "NotifyOnUpload"))
-        permission.SetNotifyOnUpload(v());
+        permission.SetNotifyOnUpload(IsSelectedTrue());
 
       if (await t(itemId, "IsOwner"))
-        permission.SetIsOwner(v());
+        permission.SetIsOwner(IsSelectedTrue());
 
       // Unlike the flags above, name and value below are always assigned, whatever this call put
       // into idBuilder.

@@ -206,7 +206,7 @@ namespace CloudStorage {
     internal async Task LoadEntries(System.String FolderId) {
       TextBuffer2 Request = new TextBuffer2();
       SelectPath("/json/entries");
-      int EntryCount = ((ClientBase)this).C();
+      int EntryCount = ((ClientBase)this).GetChildCount();
       int Index;
       // Entries are numbered from 1 in the path.
       for (Index = 1; Index <= EntryCount; Index += 1) {

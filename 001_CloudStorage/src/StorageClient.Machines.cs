@@ -158,7 +158,7 @@ namespace CloudStorage
                                 step = StepUploadUrl;
                                 break;
                             }
-                            Owner.K();
+                            Owner.StartNewRequest();
                             if (Suspend(Owner.JsonBody.BeginObjectAsync(), 1, ref state, ref step)) return false;
                             break;
                         case 1:
@@ -312,7 +312,7 @@ namespace CloudStorage
                             break;
                         case 14:
                             Resume(ref state);
-                            Owner.K();
+                            Owner.StartNewRequest();
                             if (Suspend(Owner.JsonBody.BeginObjectAsync(), 15, ref state, ref step)) return false;
                             break;
                         case 15:

@@ -47,8 +47,8 @@ namespace CloudStorage {
 		private ItemFilter GetMetadataItem(int index, string parent, string scope, string template, bool allowAnyMode) { return FindMetadataItem(index, parent, scope, template, allowAnyMode); }
 		private void GetOperationName(int operation, TextBuffer2 target) { AppendPatchOperation(operation, target); }
 		private void FormatAccessLevel(int value, TextBuffer2 target) { AppendCollaborationRole(value, target); }
-		private void PrepareJsonBody() { K(); }
-		private void PrepareRequest() { K(); }
+		private void PrepareJsonBody() { StartNewRequest(); }
+		private void PrepareRequest() { StartNewRequest(); }
 		private void PrepareRequest(bool decrypt, long length, bool progress) { BeginTransferCore(decrypt, length, progress); }
 		private void SetContentType(string value) { SetRequestContentType(value); }
 		private void SetRequestUrl(string url) { SetTargetUrl(url); }

@@ -8,7 +8,7 @@ private async Task<string> CreateFolderAsync(string folderName, string parentId)
 {
 CheckNotEmpty(folderName, "FolderName must be specified when calling this method.");
 this.ValidateParameter("ParentId", parentId, false, true, true);
-K();
+StartNewRequest();
 await this.JsonBody.BeginObjectAsync();
 await WriteJsonStringAsync("name", folderName);
 await this.JsonBody.WriteNameAsync("parent");
@@ -29,7 +29,7 @@ this.ValidateParameter("ParentId", parentId, false, true, true);
 TextBuffer2 request = new TextBuffer2();
 bool hasFile = this.IsFileId(resourceId);
 AppendResourcePath("/copy", resourceId, request);
-K();
+StartNewRequest();
 await this.JsonBody.BeginObjectAsync();
 await this.WriteJsonPropertyAsync("name", name, 2);
 await this.JsonBody.WriteNameAsync("parent");

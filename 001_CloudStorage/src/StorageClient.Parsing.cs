@@ -108,7 +108,7 @@ namespace CloudStorage {
 				}
 				if (await this.TrySelectAsync(prefix, "/shared_link/permissions/can_download"))
 				{
-					item.pj(base.v());
+					item.pj(base.IsSelectedTrue());
 				}
 				if (await this.TrySelectAsync(prefix, "/shared_link/download_url") && !this.IsSelectedNull())
 				{
@@ -120,7 +120,7 @@ namespace CloudStorage {
 				}
 				if (await this.TrySelectAsync(prefix, "/shared_link/is_password_enabled"))
 				{
-					item.pq(base.v());
+					item.pq(base.IsSelectedTrue());
 				}
 			}
 			if (await this.TrySelectAsync(prefix, "/size"))

@@ -480,7 +480,7 @@ namespace CloudStorage
         {
             TextBuffer2 path = new TextBuffer2();
             this.SelectPath("/json/entries");
-            int count = base.C();
+            int count = base.GetChildCount();
 
             // Entry paths are 1-based, so the loop runs from 1 to count inclusive. A count of 0
             // reads nothing.

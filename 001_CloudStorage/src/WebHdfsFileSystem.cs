@@ -227,7 +227,7 @@ namespace CloudStorage
 			BuildOperationUrl(op, path, url);
 			await this.SendCommandAsync(url.GetText(), method, "");
 
-			if (this.S()) {
+			if (this.IsResponseTrue()) {
 				TextBuffer2 body = new TextBuffer2();
 				ReadBodyText(body);
 				await SendBodyAsync(body);
@@ -387,7 +387,7 @@ namespace CloudStorage
 			AddHeaderLong("newlength", newSize);
 			await SendCommandAsync(url.GetText(), 2, "");
 			SelectPath("/json/boolean");
-			return v();
+			return IsSelectedTrue();
 		}
 
 		public async Task<String> PrepareUploadAsync(String newFilePath) {
@@ -534,12 +534,12 @@ namespace CloudStorage
 			String typeQuotaPath = "/json/ContentSummary/typeQuota";
 			if (await TrySelectAsync(typeQuotaPath))
 			{
-				int count = C();
+				int count = GetChildCount();
 				int index = 1;
 				while (index <= count)
 				{
 					TextBuffer2 item = new TextBuffer2();
-					X(typeQuotaPath, index);
+					SelectChild(typeQuotaPath, index);
 					item.Set(GetResponseText());
 					SelectUnderChild(typeQuotaPath, index, "/quota");
 					long quota = GetResponseLong();
@@ -567,7 +567,7 @@ namespace CloudStorage
 			}
 
 			SelectPath("/json/FileStatuses/FileStatus");
-			count = C();
+			count = GetChildCount();
 
 			TextBuffer2 itemPath = new TextBuffer2();
 
@@ -715,7 +715,7 @@ namespace CloudStorage
 
 		private void CheckBooleanResult() {
 			SelectPath("/json/boolean");
-			if (!v()) {
+			if (!IsSelectedTrue()) {
 				throw new ApiException(600, "The operation failed for an unspecified reason (the server returned 'false')");
 			}
 		}
