@@ -5,7 +5,7 @@ using System.Security.Cryptography;
 using System.Text;
 
 namespace CloudStorage {
-	/// <summary>One GeneralName of a certificate extension; x is its text (DNS name, e-mail, URI, IP), null for other kinds.</summary>
+	/// <summary>One GeneralName of a certificate extension; Text is its text (DNS name, e-mail, URI, IP), null for other kinds.</summary>
 	internal sealed class GeneralName {
 		public string Text;
 		public int Kind = -1;
@@ -51,7 +51,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>The BIT STRING of a keyUsage extension; g holds its bytes.</summary>
+	/// <summary>The BIT STRING of a keyUsage extension; Bytes holds its bytes.</summary>
 	internal sealed class KeyUsageBitString {
 		public byte[] Bytes = Constants.NoBytes;
 		public void Parse(byte[] value) { Bytes = new Asn1Node(value).ContentFrom(1); }

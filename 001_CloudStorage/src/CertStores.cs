@@ -13,8 +13,8 @@ namespace CloudStorage {
 		bool GetShouldSerialize();
 	}
 
-	/// <summary>A certificate store of the sync family: opened by Aj(type, data, password), its certificates
-	/// reached by subject (yy) or thumbprint (sz), its keys and chains by the entry's handle.</summary>
+	/// <summary>A certificate store of the sync family: opened by Open(type, data, password), its certificates
+	/// reached by subject (FindEntry) or thumbprint (FindByThumbprint), its keys and chains by the entry's handle.</summary>
 	internal abstract class ICertStore : IDisposable {
 		protected readonly Pkcs12Container container = new Pkcs12Container();
 		protected int storeType;

@@ -20,7 +20,7 @@ namespace CloudStorage {
 		void FireLog(int level, string message, string logType);
 	}
 
-	/// <summary>A certificate extension to add (OID W, value l, critical p) under the names CertificateManager calls.</summary>
+	/// <summary>A certificate extension to add (Oid, Value, Critical) under the names CertificateManager calls.</summary>
 	internal sealed class CustomExtension : CertExtension {
 		public CustomExtension() { }
 		public CustomExtension(string oid, byte[] value, bool critical) : base(oid, value, critical) { }
@@ -32,14 +32,14 @@ namespace CloudStorage {
 		public void ChangeCritical(bool critical) { SetCritical(critical); }
 	}
 
-	/// <summary>An encoded extension value (b).</summary>
+	/// <summary>An encoded extension value.</summary>
 	internal sealed class CertificateExtension {
 		private readonly byte[] value;
 		public CertificateExtension(byte[] value) { this.value = value; }
 		public byte[] Value() { return value; }
 	}
 
-	/// <summary>The keyUsage BIT STRING of flags given as big-endian bytes j (decipherOnly 0x8000 high): their low byte is the first byte of the bits.</summary>
+	/// <summary>The keyUsage BIT STRING of flags given as big-endian bytes Flags (decipherOnly 0x8000 high): their low byte is the first byte of the bits.</summary>
 	internal sealed class DerEncoder {
 		public byte[] Flags = Constants.NoBytes;
 		public byte[] Encode() {
@@ -49,14 +49,14 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>One value set of a request attribute (D sets its encoded value).</summary>
+	/// <summary>One value set of a request attribute (SetValue sets its encoded value).</summary>
 	internal sealed class CsrAttributeSet {
 		private byte[] value = Constants.NoBytes;
 		public void SetValue(byte[] encoded) { value = encoded ?? Constants.NoBytes; }
 		public byte[] Value() { return value; }
 	}
 
-	/// <summary>An attribute of a certificate request: type R.U (OID) and values isv (a SET).</summary>
+	/// <summary>An attribute of a certificate request: type Type.Oid (OID) and values Values (a SET).</summary>
 	internal sealed class CsrRequestAttribute {
 		internal sealed class AttributeType { public string Oid = ""; }
 		internal sealed class AttributeValues {
@@ -74,14 +74,14 @@ namespace CloudStorage {
 		public byte[] Encode() { return Asn1Node.Sequence(Asn1Node.Oid(Type.Oid), Values.Encode()); }
 	}
 
-	/// <summary>A signed certificate request (b: its DER).</summary>
+	/// <summary>A signed certificate request (Der: its DER).</summary>
 	internal sealed class CertificateSubject {
 		private readonly byte[] der;
 		public CertificateSubject(byte[] der) { this.der = der; }
 		public byte[] Der() { return der; }
 	}
 
-	/// <summary>A certificate found in a store: subject T, encoding U.</summary>
+	/// <summary>A certificate found in a store: its subject and encoding.</summary>
 	internal sealed class CertificateChainEntry {
 		private readonly CertEntry entry;
 		public CertificateChainEntry(CertEntry entry) { this.entry = entry; }
@@ -167,8 +167,8 @@ namespace CloudStorage {
 		public void ClearKeys() { keys.Clear(); }
 	}
 
-	/// <summary>A certificate store as CertificateManager opens (G), searches (A), lists (Q), imports into (y, j) and
-	/// closes (AP) it; the managed stores of CertStores.cs derive from it.</summary>
+	/// <summary>A certificate store as CertificateManager opens, searches, lists, imports into and
+	/// closes it; the managed stores of CertStores.cs derive from it.</summary>
 	internal abstract class CertificateStoreHandler : ICertStore {
 		public virtual void OpenStore(int type, byte[] content, string storePassword) { Open(type, content, storePassword); }
 		public virtual void CloseStore() { Close(); }
@@ -218,7 +218,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>PKCS#7 (P7B) certificates (store types 11, 12); n gives the first one's encoding.</summary>
+	/// <summary>PKCS#7 (P7B) certificates (store types 11, 12); FirstEncoded gives the first one's encoding.</summary>
 	internal sealed class Pkcs7CertStore : StoreHelper {
 		public byte[] FirstEncoded() {
 			foreach (CertEntry e in Entries()) if (!e.IsKeyOnly()) return e.Encoded();
@@ -309,7 +309,7 @@ namespace CloudStorage {
 		public override void Import(byte[] certData, string dataPassword, string subject) { ImportPfx(certData, subject, dataPassword, 3); }
 	}
 
-	/// <summary>A CryptoAPI key container (advapi32): opened by j, its handle K, its key of a spec by m (handle r). Windows only.</summary>
+	/// <summary>A CryptoAPI key container (advapi32): opened by Open, its Handle, its key of a spec by GetUserKey (KeyHandle). Windows only.</summary>
 	internal sealed class CryptoProviderHandle : IDisposable {
 		private IntPtr provider = IntPtr.Zero, key = IntPtr.Zero;
 
@@ -347,8 +347,8 @@ namespace CloudStorage {
 	using Net.Pkcs11Interop.Common;
 	using Net.Pkcs11Interop.HighLevelAPI;
 
-	/// <summary>A PKCS#11 library (a smart card or HSM driver) through the Pkcs11Interop package: its path (J/E), slot event (K),
-	/// slots (I refreshes, q lists), a token session (N opens with a PIN), its certificates (e) and close (W).</summary>
+	/// <summary>A PKCS#11 library (a smart card or HSM driver) through the Pkcs11Interop package: its path, slot event,
+	/// slots (ReadSlots refreshes, Slots lists), a token session (Login opens with a PIN), its certificates and close.</summary>
 	internal sealed class Pkcs11Provider {
 		private readonly object syncRoot;
 		private readonly Pkcs11InteropFactories factories = new Pkcs11InteropFactories();

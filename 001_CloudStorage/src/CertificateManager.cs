@@ -604,7 +604,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 	/// <summary>
 	/// Issues a certificate signed by the currently loaded certificate, which must already be set
-	/// before this is called; it reads certificate.po() while logging. Only the Windows user (0)
+	/// before this is called; it reads certificate.SubjectName() while logging. Only the Windows user (0)
 	/// and machine (1) stores are supported.
 	/// </summary>
 	internal async Task IssueCertificateAsync(string sa, int j) {

@@ -208,7 +208,7 @@ namespace CloudStorage {
 		public void CloseStore() { if (certStore != null) certStore.Close(); }
 		/// <summary>A Windows certificate context (Windows only).</summary>
 		public IntPtr ContextHandle() { return GetHandle(); }
-		/// <summary>Whether the extensions may be edited (o) and switching it (C).</summary>
+		/// <summary>Whether the extensions may be edited (IsWritable) and switching it (SetWritable).</summary>
 		public bool IsWritable() { return writable; }
 		public void SetWritable(bool value) { writable = value; }
 		/// <summary>The certificate's extensions as CustomExtension entries (edits apply to them).</summary>
@@ -290,7 +290,7 @@ namespace CloudStorage {
 
 		// ---- TLS labels and markers ----
 		private static byte[] Ascii(string text) { return Encoding.ASCII.GetBytes(text); }
-		/// <summary>TLS 1.0-1.2 PRF labels: master secret (o), key expansion (P), export keys (y, e) and IVs (G).</summary>
+		/// <summary>TLS 1.0-1.2 PRF labels: master secret, key expansion, export keys and IVs.</summary>
 		public static byte[] MasterSecretLabel { get { return Ascii("master secret"); } }
 		public static byte[] KeyExpansionLabel { get { return Ascii("key expansion"); } }
 		public static byte[] ClientWriteKeyLabel { get { return Ascii("client write key"); } }
@@ -306,7 +306,7 @@ namespace CloudStorage {
 		public static byte[] ExporterMasterLabel { get { return Ascii("exp master"); } }
 		/// <summary>The HKDF label prefix kind ("tls13 ").</summary>
 		public static int LabelPrefixKind { get { return 0; } }
-		/// <summary>The downgrade markers of a TLS 1.3 server's random (to 1.2: Z, to 1.1 or below: ol) and the HelloRetryRequest random (oo).</summary>
+		/// <summary>The downgrade markers of a TLS 1.3 server's random (to 1.2, to 1.1 or below) and the HelloRetryRequest random.</summary>
 		public static byte[] DowngradeToTls12 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x01 }; } }
 		public static byte[] DowngradeToTls11 { get { return new byte[] { 0x44, 0x4F, 0x57, 0x4E, 0x47, 0x52, 0x44, 0x00 }; } }
 		public static byte[] HelloRetryRequestRandom { get { return StringUtil2.FromHex("CF21AD74E59A6111BE1D8C021E65B891C2A211167ABB8C5E079E09E2C8A8339C"); } }
@@ -377,7 +377,7 @@ namespace CloudStorage {
 		/// <summary>The PEM certificates of a text.</summary>
 		public static string[] SplitCertificates(string text) { return CertHelper.SplitPem(text); }
 		public static string[] PemCertificates(string text) { return SplitCertificates(text); }
-		/// <summary>Verifies a certificate and its chain (see C).</summary>
+		/// <summary>Verifies a certificate and its chain (see VerifyChainAsync).</summary>
 		public static uint Verify(CertificateHandle certificate, ObjectList2 chain, string host, string usage, int flags, string crl, string ocsp, string[] trusted, string[] extra, int options) {
 			return VerifyChainAsync(certificate, chain, host, usage, flags, crl, ocsp, trusted, extra, options, false).GetAwaiter().GetResult();
 		}

@@ -4,10 +4,10 @@ using System.IO;
 namespace CloudStorage {
 	/// <summary>DER writer and reader of nested ASN.1 elements: the certificate request's extensions
 	/// (CertificateManager) and the SPNEGO tokens of the HTTP stack (HttpRequestSender).
-	/// Writing: cI opens an element with a tag, eJ/eC a SEQUENCE; eU/eB close the innermost one;
-	/// cU writes an OBJECT IDENTIFIER, cj an OCTET STRING, cM another builder's elements; eL closes
-	/// what is still open and gives the encoding. Reading: the ctor takes an encoding, er parses it,
-	/// ct gives a child, S the integer value, C the whole encoding and U a reader over the content.</summary>
+	/// Writing: Open opens an element with a tag, OpenSequence/OpenEntry a SEQUENCE; CloseSequence/Close close the innermost one;
+	/// WriteOid writes an OBJECT IDENTIFIER, WriteOctetString an OCTET STRING, WriteBuilder another builder's elements; ToArray closes
+	/// what is still open and gives the encoding. Reading: the ctor takes an encoding, Parse parses it,
+	/// Child gives a child, IntValue the integer value, Encoded the whole encoding and ContentReader a reader over the content.</summary>
 	internal sealed class ExtensionBuilder {
 		private readonly byte[] data;
 		private Asn1Node node;
@@ -60,7 +60,7 @@ namespace CloudStorage {
 		public int IntValue() { return (int)Node().Int(); }
 		/// <summary>The whole encoding of the element (tag, length and content).</summary>
 		public byte[] Encoded() { return Node().Der; }
-		/// <summary>A reader over the element's content (the DER wrapped in an OCTET STRING); er parses it.</summary>
+		/// <summary>A reader over the element's content (the DER wrapped in an OCTET STRING); Parse parses it.</summary>
 		public ExtensionBuilder ContentReader() { return new ExtensionBuilder(Node().ContentFrom(0)); }
 	}
 }

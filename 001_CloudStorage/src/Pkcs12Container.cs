@@ -51,8 +51,8 @@ namespace CloudStorage {
 		}
 	}
 
-	// The parts of a loaded certificate as the store code reaches them: ChainItem.X.X is the certificate,
-	// its p() the encoding, n the signed part with the subject (M.R) and issuer (R) names, v their CN, H its text.
+	// The parts of a loaded certificate as the store code reaches them: ChainItem.Bag.Record is the certificate,
+	// its Encoded() the encoding, Signed the signed part with the Subject.Name and Issuer names, CommonName their CN, Text its text.
 	internal sealed class NameAttribute { public string Text = ""; }
 	internal sealed class NamePart { public NameAttribute CommonName = new NameAttribute(); }
 	internal sealed class SubjectPart { public NamePart Name = new NamePart(); }
@@ -75,7 +75,7 @@ namespace CloudStorage {
 	internal sealed class ChainItem { public CertBag Bag; }
 
 	/// <summary>The certificates and keys of store data in any of its forms (PFX, PEM, DER, base64), read from a
-	/// file when the data is a file name; S selects the certificate of a subject.</summary>
+	/// file when the data is a file name; Select selects the certificate of a subject.</summary>
 	internal sealed class Pkcs12Container {
 		private readonly List<CertEntry> certs = new List<CertEntry>();
 		private readonly List<PrivateKeyInfo> keys = new List<PrivateKeyInfo>();
@@ -198,7 +198,7 @@ namespace CloudStorage {
 			}
 		}
 
-		/// <summary>The store type detected by M (2/3 PFX, 6/7 PEM, 8/9 DER; file or blob).</summary>
+		/// <summary>The store type detected by Load (2/3 PFX, 6/7 PEM, 8/9 DER; file or blob).</summary>
 		public int StoreType() { return type; }
 		/// <summary>True when a private key was loaded.</summary>
 		public bool HasKey() { return Key() != null; }

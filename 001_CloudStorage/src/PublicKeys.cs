@@ -106,7 +106,7 @@ namespace CloudStorage {
 		public override int KeyBits() { return parameters.P().Bytes().Length * 8; }
 	}
 
-	/// <summary>A point of an elliptic curve: x (C) and y (l).</summary>
+	/// <summary>A point of an elliptic curve: X and Y.</summary>
 	internal sealed class EcPoint {
 		private readonly byte[] x, y;
 		public EcPoint(byte[] x, byte[] y) { this.x = x; this.y = y; }
@@ -131,7 +131,7 @@ namespace CloudStorage {
 		public override int KeyBits() { return EcCurveHelper.Size(EcCurveHelper.CurveId(curve)) * 8; }
 	}
 
-	/// <summary>An EdDSA curve: x() is its id (3 Ed25519, 4 Ed448).</summary>
+	/// <summary>An EdDSA curve: Id() is its id (3 Ed25519, 4 Ed448).</summary>
 	internal sealed class EdCurve {
 		private readonly int id;
 		public EdCurve(int id) { this.id = id; }
@@ -164,7 +164,7 @@ namespace CloudStorage {
 		public static byte[] TrimLeadingZeros(byte[] value) { return new KeyNumber(value).Bytes(); }
 	}
 
-	/// <summary>An SSH public key blob: curve (pfw), EC point (u, D) or EdDSA key (s).</summary>
+	/// <summary>An SSH public key blob: curve, EC point (X, Y) or EdDSA key.</summary>
 	internal sealed class SshKeyBlob {
 		public int CurveId;
 		public byte[] X, Y, EdKey;

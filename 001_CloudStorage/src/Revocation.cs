@@ -3,13 +3,13 @@ using System.Collections.Generic;
 using System.Security.Cryptography.X509Certificates;
 
 namespace CloudStorage {
-	/// <summary>One access description of an authorityInfoAccess extension: W is its URI.</summary>
+	/// <summary>One access description of an authorityInfoAccess extension: Uri is its URI.</summary>
 	internal sealed class AccessDescription {
 		public string Uri = "";
 	}
 
-	/// <summary>A parsed CRL: e the hash of its issuer's name, m the signed part, g its signature algorithm,
-	/// v the signature, fnj the revoked serial numbers and p their revocation dates.</summary>
+	/// <summary>A parsed CRL: the hash of its issuer's name, the signed part, its signature algorithm,
+	/// the signature, the revoked serial numbers and their revocation dates.</summary>
 	internal sealed class CrlInfo {
 		public string IssuerNameHash = "";
 		public byte[] Tbs = Constants.NoBytes;
@@ -45,14 +45,14 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>The status of one certificate in an OCSP response: m 0 good, 1 revoked, 2 unknown; K the revocation time, p the reason.</summary>
+	/// <summary>The status of one certificate in an OCSP response: Status 0 good, 1 revoked, 2 unknown; the revocation time and reason.</summary>
 	internal sealed class OcspSingleResponse {
 		public int Status;
 		public string RevocationTime = "";
 		public int Reason;
 	}
 
-	/// <summary>An OCSP request for one certificate (U: the issuer's encoding, Y: the certificate's), and its response.</summary>
+	/// <summary>An OCSP request for one certificate (SetIssuer: the issuer's encoding, SetCertificate: the certificate's), and its response.</summary>
 	internal sealed class OcspRequest {
 		private CertEntry issuer, certificate;
 		private readonly ObjectList2 responses = new ObjectList2();
@@ -96,7 +96,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>Verifies that a certificate chains, signature by signature, to a trusted root: one of the roots
-	/// given (p) or of the system's root store. v returns 0 when it does.</summary>
+	/// given (AddRoots) or of the system's root store. Verify returns 0 when it does.</summary>
 	internal sealed class ChainVerifier {
 		private bool strict;
 		private readonly List<CertEntry> trusted = new List<CertEntry>();
@@ -163,7 +163,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>One certificate of a chain as the chain ordering reads it: U.C.p.v is its subject's encoding, U.C.itc.v its issuer's.</summary>
+	/// <summary>One certificate of a chain as the chain ordering reads it: Record.Tbs.Subject.Der is its subject's encoding, Record.Tbs.Issuer.Der its issuer's.</summary>
 	internal sealed class ChainElement {
 		public ChainRecord Record;
 		public ChainElement(byte[] der) {

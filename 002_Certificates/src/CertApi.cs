@@ -4,7 +4,7 @@ using FILETIME = System.Runtime.InteropServices.ComTypes.FILETIME;
 using CERT_CONTEXT = nsoftware.Sys.Internal.Public.CERT_CONTEXT;
 using CRYPT_BLOB = nsoftware.Sys.Internal.Public.CRYPT_BLOB;
 
-// CertificateUtils' own Windows layer: the crypt32 functions it calls by short names, declared with their
+// CertificateUtils' own Windows layer: the crypt32 functions it calls, declared with their
 // Windows signatures, the SChannel credential structures and the error-text and copy helpers.
 namespace Certificates {
 	internal static unsafe class CertApi {
@@ -43,7 +43,7 @@ namespace Certificates {
 		public static extern IntPtr PFXImportCertStore(CRYPT_BLOB* pPFX, string szPassword, uint dwFlags);
 	}
 
-	/// <summary>CRYPT_KEY_PROV_INFO: container (b), provider (w), provider type (da), flags (v).</summary>
+	/// <summary>CRYPT_KEY_PROV_INFO.</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct CryptKeyProvInfo {
 		public char* pwszContainerName;
@@ -58,47 +58,47 @@ namespace Certificates {
 	/// <summary>SCH_CREDENTIALS (SCH_CREDENTIALS_VERSION 5).</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelCredential {
-		public uint dwVersion;                                   // dwVersion
-		public uint dwCredFormat;                                   // dwCredFormat
-		public uint cCreds;                                   // cCreds
-		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred; // paCred
-		public void* hRootStore;                                  // hRootStore
-		public uint cMappers;                                   // cMappers
-		public void* aphMappers;                                  // aphMappers
-		public uint dwSessionLifespan;                                   // dwSessionLifespan
-		public uint dwFlags;                                   // dwFlags
-		public uint cTlsParameters;                                   // cTlsParameters
-		public SchannelPolicy* pTlsParameters;                       // pTlsParameters
+		public uint dwVersion;
+		public uint dwCredFormat;
+		public uint cCreds;
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred;
+		public void* hRootStore;
+		public uint cMappers;
+		public void* aphMappers;
+		public uint dwSessionLifespan;
+		public uint dwFlags;
+		public uint cTlsParameters;
+		public SchannelPolicy* pTlsParameters;
 	}
 
 	/// <summary>TLS_PARAMETERS.</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelPolicy {
-		public uint cAlpnIds;                                   // cAlpnIds
-		public IntPtr rgstrAlpnIds;                                 // rgstrAlpnIds
-		public uint grbitDisabledProtocols;                                   // grbitDisabledProtocols
+		public uint cAlpnIds;
+		public IntPtr rgstrAlpnIds;
+		public uint grbitDisabledProtocols;
 		public uint cDisabledCrypto;
-		public void* pDisabledCrypto;                                 // pDisabledCrypto
-		public uint dwFlags;                                   // dwFlags
+		public void* pDisabledCrypto;
+		public uint dwFlags;
 	}
 
 	/// <summary>SCHANNEL_CRED (SCHANNEL_CRED_VERSION 4).</summary>
 	[StructLayout(LayoutKind.Sequential)]
 	internal unsafe struct SchannelCredentialEx {
-		public uint dwVersion;                                   // dwVersion
-		public uint cCreds;                                   // cCreds
-		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred; // paCred
-		public void* hRootStore;                                  // hRootStore
-		public uint cMappers;                                   // cMappers
-		public void* aphMappers;                                 // aphMappers
-		public uint cSupportedAlgs;                                   // cSupportedAlgs
-		public uint* palgSupportedAlgs;                                  // palgSupportedAlgs
-		public int grbitEnabledProtocols;                                    // grbitEnabledProtocols
-		public int dwMinimumCipherStrength;                                    // dwMinimumCipherStrength
-		public int dwMaximumCipherStrength;                                    // dwMaximumCipherStrength
-		public uint dwSessionLifespan;                                   // dwSessionLifespan
-		public uint dwFlags;                                   // dwFlags
-		public uint dwCredFormat;                                   // dwCredFormat
+		public uint dwVersion;
+		public uint cCreds;
+		public nsoftware.Sys.Internal.Public.CERT_CONTEXT** paCred;
+		public void* hRootStore;
+		public uint cMappers;
+		public void* aphMappers;
+		public uint cSupportedAlgs;
+		public uint* palgSupportedAlgs;
+		public int grbitEnabledProtocols;
+		public int dwMinimumCipherStrength;
+		public int dwMaximumCipherStrength;
+		public uint dwSessionLifespan;
+		public uint dwFlags;
+		public uint dwCredFormat;
 	}
 
 	/// <summary>Text of Windows error codes.</summary>

@@ -529,7 +529,7 @@ namespace Certificates {
             nsoftware.Sys.Internal.Public.CERT_CONTEXT* context;
             int encodingType = 65537;
             // Always asks for the first certificate with no previous context. The loop ends only
-            // because CertApi.S, called on each certificate, makes the next call return a
+            // because CertApi.CertDeleteCertificateFromStore, called on each certificate, makes the next call return a
             // different one or none. Without that, this would repeat forever.
             while ((context = CertApi.CertFindCertificateInStore(store, encodingType, 0, 0, IntPtr.Zero, null)) != null) {
                 int size = 512;
@@ -758,7 +758,7 @@ namespace Certificates {
                     legacyCredential.cSupportedAlgs = (uint) algorithmIds.Length;
                 }
                 // The algorithm array is pinned only for the duration of the acquire call. A null
-                // array leaves B null and C at 0.
+                // array leaves palgSupportedAlgs null and cSupportedAlgs at 0.
                 fixed (uint* algorithms = algorithmIds) {
                     legacyCredential.palgSupportedAlgs = algorithms;
                     status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&legacyCredential), 0u, 0u, handle, (void*) (&expiry));
