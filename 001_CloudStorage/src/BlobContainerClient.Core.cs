@@ -498,7 +498,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   }
 
   /// <summary>
-  /// Splits the delimiter text on CRLF into headers. A line holding ':' starts a new header. A line
+  /// Splits the otherHeaders text on CRLF into headers. A line holding ':' starts a new header. A line
   /// without one is joined to the previous header with a space, and lines before the first header
   /// are dropped.
   /// </summary>
@@ -531,7 +531,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
   private void SignAndSend(int cod, string cne)
   {
-    // The signing value is chosen in this order: a set copySource, then a value from the
+    // The signing value is chosen in this order: a set authorizationValue, then a value from the
     // credentials object, then a shared-key signature built from the method, the headers and the
     // account key.
     if (authorizationValue.Length() == 0) {

@@ -585,7 +585,7 @@ namespace CloudStorage {
 			if (sendMetadataOnCopy) {
 				this.AddMetadataHeaders (metadata);
 			}
-			// Same overwrite rule as CreateBlob: without rcr, an existing destination makes the
+			// Same overwrite rule as CreateBlob: without overwriteAllowed, an existing destination makes the
 			// copy fail.
 			if (! overwriteAllowed) {
 				this.AddHeader ("If-None-Match", "*");
@@ -642,8 +642,8 @@ namespace CloudStorage {
 			if (sendMetadata) {
 				this.AddMetadataHeaders (metadata);
 			}
-			// Without rcr, If-None-Match "*" makes the create fail when the blob already exists.
-			// With rcr, overwriting is allowed, conditioned on IfMatch when it is set.
+			// Without overwriteAllowed, If-None-Match "*" makes the create fail when the blob already exists.
+			// With overwriteAllowed, overwriting is allowed, conditioned on IfMatch when it is set.
 			if (! overwriteAllowed) {
 				this.AddHeader ("If-None-Match", "*");
 			} else {
@@ -1879,7 +1879,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// Sends blobData, or the source behind rcy, as the body. With allowTempFile and mk() true,
+		/// Sends blobData, or the source behind CurrentUploadStream, as the body. With allowTempFile and EncryptionEnabled() true,
 		/// the data is first staged to a temp file and the size is re-read from it. The temp file
 		/// is deleted in finally even if sending fails.
 		/// </summary>
@@ -1969,7 +1969,7 @@ namespace CloudStorage {
 
 		/// <summary>
 		/// Called once per buffered chunk of a block upload. Each chunk becomes a block with an Id
-		/// from er. Auto-add and Id encoding are forced on, so every block lands in the list that
+		/// from NewBlockId. Auto-add and Id encoding are forced on, so every block lands in the list that
 		/// CommitBlockList later writes, whatever the caller configured.
 		/// </summary>
 		protected internal override void SendBufferedContent (ByteBuffer buffer, long offset) {
@@ -2028,7 +2028,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>
-		/// Moves any query in url into the request parameters (rda) and rebuilds the query from
+		/// Moves any query in url into the request parameters (pendingParams) and rebuilds the query from
 		/// them. A pair without a value, or with an empty value, keeps an empty value. A pair with
 		/// an empty name is dropped.
 		/// </summary>
@@ -2058,7 +2058,7 @@ namespace CloudStorage {
 
 			}
 
-			// The rebuilt query follows the order of rda, so parameters added earlier appear
+			// The rebuilt query follows the order of pendingParams, so parameters added earlier appear
 			// first.
 			for (int i = 0; i < pendingParams.Count; i ++) {
 				NameValuePair parameter = (NameValuePair) pendingParams [i];

@@ -515,7 +515,7 @@ internal class CloudFileClient : TreeNodeBase, IClientEvents, IBlobSettings, IBl
       ObjectList partList = new ObjectList();
       scratchText.Clear();
       // All parts are collected in pages of 1000, the maximum for a page, because
-      // b2_finish_large_file needs every part's SHA1 in a single call. rdf starts empty and
+      // b2_finish_large_file needs every part's SHA1 in a single call. scratchText starts empty and
       // carries the next part number between pages.
       do 
       {

@@ -4,8 +4,8 @@ using System.Net;
 using System.Text;
 
 namespace CloudStorage {
-	/// <summary>The request half that the JSON service clients (TreeNodeBase and below) call in their short
-	/// names: query parameters gathered for the next request (Jm, JV, JJ, Jo), the sign-in scheme (QM: 0 Basic,
+	/// <summary>The request half that the JSON service clients (TreeNodeBase and below) call by these
+	/// names: query parameters gathered for the next request (AddParam, AddParamIfSet, AddParamInt, AddParamLong), the sign-in scheme (SetAuthScheme: 0 Basic,
 	/// 3 none, 4 Digest, 5 NTLM/Negotiate, 6 Bearer), SendTextRequest(url, method, body) with the method codes 1 GET, 2 POST,
 	/// 3 HEAD, 4 OPTIONS, 5 PUT, 6 DELETE, 7 PATCH, the upload source (buffered data, temp file, upload stream
 	/// or local file) and the download target.</summary>
@@ -141,7 +141,7 @@ namespace CloudStorage {
 		/// <summary>The download stream.</summary>
 		protected internal Stream2 CurrentDownloadStream { get { return downloadStream; } set { downloadStream = value; } }
 		private readonly LocalPath localName = new LocalPath();
-		/// <summary>The local file's name, to be changed in place and set back with Pu.</summary>
+		/// <summary>The local file's name, to be changed in place and set back with SetLocalFileName.</summary>
 		protected internal LocalPath LocalFileName { get { if (localName.getValue() != localFile.GetText()) localName.setValue(localFile.GetText()); return localName; } }
 		public void SetLocalFileName(LocalPath name) { localFile.SetText(name.getValue()); }
 		/// <summary>The timeout in seconds.</summary>
@@ -269,7 +269,7 @@ namespace CloudStorage {
 			}
 		}
 
-		/// <summary>Performs the request set by et and C; an error answer with a body goes to ThrowRemoteException.</summary>
+		/// <summary>Performs the request set by SetRequestUrl and SetPostData; an error answer with a body goes to ThrowRemoteException.</summary>
 		public void PerformRequest(int method, bool finish) {
 			string name = method > 0 && method < Methods.Length ? Methods[method] : "GET";
 			string auth = "";

@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 
 namespace CloudStorage {
-	/// <summary>The async family's object list (also used as a stack: I pushes, l peeks, a(Count - 1) pops, v tests for empty).</summary>
+	/// <summary>The async family's object list (also used as a stack: Push pushes, Peek peeks, RemoveAt(Count - 1) pops, IsEmpty tests for empty).</summary>
 	internal sealed class ObjectList2 : IEnumerable {
 		private readonly ArrayList items = new ArrayList();
 
@@ -31,7 +31,7 @@ namespace CloudStorage {
 		public object ItemAt(int index) { return items[index]; }
 	}
 
-	/// <summary>The sync family's object list (also a stack: e pushes, p pops, C tests for empty).</summary>
+	/// <summary>The sync family's object list (also a stack: Push pushes, Peek peeks, IsEmpty tests for empty).</summary>
 	internal sealed class ObjectList : IEnumerable {
 		private readonly ArrayList items = new ArrayList();
 
@@ -46,7 +46,7 @@ namespace CloudStorage {
 		public void RemoveItemAt(int index) { items.RemoveAt(index); }
 		public void Clear() { items.Clear(); }
 		public bool IsEmpty() { return items.Count == 0; }
-		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with J.</summary>
+		/// <summary>The last item (null when empty); MarkupReader peeks its element stack with it, then removes with RemoveItemAt.</summary>
 		public object Peek() { return items.Count == 0 ? null : items[items.Count - 1]; }
 		public Array ToArray(Type type) { return items.ToArray(type); }
 	}

@@ -10,8 +10,8 @@ namespace CloudStorage {
 		protected internal abstract void ResetStorage();
 	}
 
-	/// <summary>The XML request base of the Azure Blob client: an XML body writer (rdo), the response read into
-	/// a MarkupReader tree (f) and walked by path (b, H, K, D, e: "/a/b", "[i]" the i-th child), and the
+	/// <summary>The XML request base of the Azure Blob client: an XML body writer (xmlBody), the response read into
+	/// a MarkupReader tree (f) and walked by path (MoveTo, TryMoveTo, MoveToChild, MoveToChildPath: "/a/b", "[i]" the i-th child), and the
 	/// Azure error header.</summary>
 	internal abstract class StorageOperation : StorageOperationBase {
 		protected internal new readonly XmlInput f;
@@ -96,7 +96,7 @@ namespace CloudStorage {
 		public void Finish() { Reader.FinishParse(false); }
 	}
 
-	/// <summary>Writes an XML request body: J opens an element, K closes it, o ends the document, C gives the text.</summary>
+	/// <summary>Writes an XML request body: Open opens an element, Close closes it, CloseAll ends the document, GetText gives the text.</summary>
 	internal sealed class XmlBodyWriter {
 		private readonly StringBuilder text = new StringBuilder();
 		private readonly System.Collections.Generic.Stack<string> open = new System.Collections.Generic.Stack<string>();
