@@ -10,9 +10,9 @@ namespace CloudStorage {
 		// Paging state: continuation links of the delta, children, search and drive listings.
 		private TextBuffer2 deltaNextLink = new TextBuffer2();
 		private TextBuffer2 deltaLink = new TextBuffer2();
-		private new TextBuffer2 childrenNextLink = new TextBuffer2();
+		private TextBuffer2 childrenNextLink = new TextBuffer2();
 		private TextBuffer2 searchNextLink = new TextBuffer2();
-		private new TextBuffer2 drivesNextLink = new TextBuffer2();
+		private TextBuffer2 drivesNextLink = new TextBuffer2();
 		/// <summary>Listing kind of the last page request (see PagedDeltaSyncMachine); pages accumulate with AccumulatePages.</summary>
 		private int lastListingKind = -1;
 		private bool accumulateResults { get { return AccumulatePages; } }
@@ -23,9 +23,9 @@ namespace CloudStorage {
 		private TextBuffer2 fileSystemCreated = new TextBuffer2();
 		private TextBuffer2 fileSystemModified = new TextBuffer2();
 		// Copy monitor: status URL (CopyStatusURL), percent done, status and the new resource's id.
-		private new TextBuffer2 copyStatusUrl = new TextBuffer2();
+		private TextBuffer2 copyStatusUrl = new TextBuffer2();
 		private TextBuffer2 copyPercentDone = new TextBuffer2();
-		private new TextBuffer2 copyStatus = new TextBuffer2();
+		private TextBuffer2 copyStatus = new TextBuffer2();
 		private TextBuffer2 copiedResourceId = new TextBuffer2();
 
 		private TextBuffer2 baseUrl { get { return baseUrlValue; } }
@@ -34,7 +34,7 @@ namespace CloudStorage {
 		private TextBuffer2 userId { get { return userIdValue; } }
 		private TextBuffer2 itemName { get { return itemNameValue; } }
 		private TextBuffer2 remoteId { get { return remoteIdValue; } }
-		private new TextBuffer2 remotePath { get { return remotePathValue; } }
+		private TextBuffer2 remotePath { get { return remotePathValue; } }
 		private TextBuffer2 expiration { get { return expirationValue; } }
 		private TextBuffer2 accessTokenSetting { get { return accessTokenValue; } }
 		private ByteBuffer2 chunk { get { return chunkBuffer; } }
@@ -47,10 +47,10 @@ namespace CloudStorage {
 		private bool preAuthenticatedUrl { get { return skipAuthorization; } set { skipAuthorization = value; } }
 		/// <summary>The URL is complete: no base URL and API version in front of it.</summary>
 		private bool completeUrl { get { return omitApiVersion; } set { omitApiVersion = value; } }
-		private new bool skipQuery { get { return skipQueryParams; } set { skipQueryParams = value; } }
+		private bool skipQuery { get { return skipQueryParams; } set { skipQueryParams = value; } }
 
 		private void SetDeltaNextLink(string value) { deltaNextLink.Set(value); }
-		private new void SetDeltaLink(string value) { deltaLink.Set(value); }
+		private void SetDeltaLink(string value) { deltaLink.Set(value); }
 		private void SetChildrenNextLink(string value) { childrenNextLink.Set(value); }
 		private void SetSearchNextLink(string value) { searchNextLink.Set(value); }
 		private void SetDrivesNextLink(string value) { drivesNextLink.Set(value); }

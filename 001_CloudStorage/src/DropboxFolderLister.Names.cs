@@ -32,7 +32,7 @@ namespace CloudStorage {
 		private TextBuffer2 sharedLinksCursor = new TextBuffer2();
 		private int lastListMode = -1;
 		/// <summary>The upload session id (upload_session/start).</summary>
-		private new TextBuffer2 uploadSessionId = new TextBuffer2();
+		private TextBuffer2 uploadSessionId = new TextBuffer2();
 		private new ObjectList2 j = new ObjectList2();
 		private ObjectList2 sharedLinks = new ObjectList2();
 		private TextBuffer2 headers = new TextBuffer2();

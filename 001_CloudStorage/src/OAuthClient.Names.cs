@@ -38,12 +38,12 @@ namespace CloudStorage {
 		private string clientSecret = "";          // ClientSecret
 		private string serverAuthUrl = "";            // ServerAuthURL
 		private string serverTokenUrl = "";          // ServerTokenURL
-		private new string authorizationScope = "";        // AuthorizationScope
-		private new string authState = "";        // State
+		private string authorizationScope = "";        // AuthorizationScope
+		private string authState = "";        // State
 		private string redirectUri = "";  // ReturnURL
 		private string authorizationCode = "";          // AuthorizationCode (or the device code)
 		private string currentAccessToken = "";          // AccessToken
-		private new string currentRefreshToken = "";        // RefreshToken
+		private string currentRefreshToken = "";        // RefreshToken
 		private int tokenType;                  // token type: 0 Bearer
 		private long tokenLifetime;       // expires_in, seconds
 		private string responseType = "";          // response_type override
@@ -51,7 +51,7 @@ namespace CloudStorage {
 		private string jwtJsonKey = "";
 		private string jwtAssertion = "";            // JWT assertion
 		private int deviceSecondsLeft;                    // device code: seconds left
-		private new int clientProfile;                // client profile: 0 application, 1 web server, 2 device, 3 browserless, 4 JWT
+		private int clientProfile;                // client profile: 0 application, 1 web server, 2 device, 3 browserless, 4 JWT
 		private int grantMode;            // 0 authorization code, 1 implicit, 2 password, 3 client credentials, 4 admin consent
 		private bool waitOver;                 // the wait for the browser or the device is over
 		private long browserDeadline;                 // deadline of the browser wait (ms)
@@ -230,7 +230,7 @@ namespace CloudStorage {
 		// Token values.
 		private void StoreAccessToken(string accessToken) { currentAccessToken = accessToken ?? ""; }
 		private void StoreRefreshToken(string refreshToken) { currentRefreshToken = refreshToken ?? ""; }
-		private new string ReadRefreshToken() { return currentRefreshToken; }
+		private string ReadRefreshToken() { return currentRefreshToken; }
 		private void ParseTokenType(string value) { tokenType = StringUtil2.EqualsIgnoreCase((value ?? "").Trim(), "Bearer") ? 0 : 1; }
 		private void StoreAuthorizationCode(string code) { authorizationCode = code ?? ""; }
 		private void SetExpiresIn(string expiresIn) {
@@ -240,7 +240,7 @@ namespace CloudStorage {
 		}
 		private long GetExpiresIn() { return tokenLifetime; }
 		public long GetAccessTokenExpiration() { return tokenLifetime; }
-		private new string ReadAccessToken() { return currentAccessToken; }
+		private string ReadAccessToken() { return currentAccessToken; }
 		private string GetAuthorizationTokenType() { return tokenType == 0 ? "Bearer" : "Unknown"; }
 		private void SetAuthorizationTokenType(string value) { ParseTokenType(value); }
 		private string GetWebServerResponse() { return ResponseSuccessMarkup; }
@@ -271,7 +271,7 @@ namespace CloudStorage {
 		private string KeyGrantType() { return grantMode.ToString(); }
 		private string KeyClientId() { return clientId; }
 		private string KeyClientSecret() { return clientSecret; }
-		private new string KeyServerAuthUrl() { return serverAuthUrl; }
+		private string KeyServerAuthUrl() { return serverAuthUrl; }
 		private string KeyServerTokenUrl() { return serverTokenUrl; }
 		private string KeyScope() { return authorizationScope; }
 		private string ClientKey() { return CacheRecordHeader(grantMode, clientId, clientSecret, serverAuthUrl, serverTokenUrl, authorizationScope); }
