@@ -7,7 +7,7 @@ namespace CloudStorage
 
 		/// <summary>
 		/// Runs the download of the selected item in two awaited steps: a lookup into a fresh
-		/// ItemSink, then cQ. State 0 resumes after the lookup and state 1 after cQ. -1 means
+		/// ItemSink, then DownloadContentAsync. State 0 resumes after the lookup and state 1 after DownloadContentAsync. -1 means
 		/// running and -2 means done.
 		/// </summary>
 		private sealed class DownloadItemStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -58,13 +58,13 @@ namespace CloudStorage
 						// This rethrows any failure of the lookup, so the folder check below only
 						// runs when the item has been filled in.
 						awaiter.GetResult();
-						// Any nonzero pf() stops the download with error 607 before any transfer
-						// starts. Only items reporting zero reach cQ.
+						// Any nonzero ItemType() stops the download with error 607 before any transfer
+						// starts. Only items reporting zero reach DownloadContentAsync.
 						if (this.item.ItemType() != 0)
 						{
 							throw new ApiException(607, "The currently selected resource is a folder and cannot be downloaded.");
 						}
-						// pe() from the looked-up item is handed to cQ. The item must already be
+						// Size() from the looked-up item is handed to DownloadContentAsync. The item must already be
 						// resolved by X here, or the value would be empty.
 						awaiter = this.owner.DownloadContentAsync(this.item.Size()).GetAwaiter();
 						if (!awaiter.IsCompleted)
@@ -96,7 +96,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Sets "latest" through U before ju runs. The order matters because ju reads what U has
+		/// Sets "latest" through SetDeltaNextLink before ju runs. The order matters because ju reads what SetDeltaNextLink has
 		/// just set.
 		/// </summary>
 		private sealed class SelectLatestStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -380,8 +380,8 @@ namespace CloudStorage
 							else
 							{
 								this.urlBuilder = new TextBuffer2();
-								// A non-empty A holds a full link to continue from. It is used
-								// verbatim and both eox and s are set. The scope switch and the
+								// A non-empty drivesNextLink holds a full link to continue from. It is used
+								// verbatim and both completeUrl and skipQuery are set. The scope switch and the
 								// $top option are skipped, because that link already carries its
 								// own query.
 								if (this.owner.drivesNextLink.Length() > 0)
@@ -441,7 +441,7 @@ namespace CloudStorage
 										}
 										break;
 									}
-									// $top is added only for a positive eof. Zero or a negative
+									// $top is added only for a positive maxResults. Zero or a negative
 									// value leaves the page size to the service.
 									if (this.owner.maxResults > 0)
 									{
@@ -459,8 +459,8 @@ namespace CloudStorage
 								}
 							}
 							awaiter.GetResult();
-							// dO runs unless iby is set and a continuation link was used. So a
-							// follow-up page with iby set keeps what earlier pages produced, and
+							// dO runs unless accumulateResults is set and a continuation link was used. So a
+							// follow-up page with accumulateResults set keeps what earlier pages produced, and
 							// any first page starts fresh.
 							if (!this.owner.accumulateResults || this.owner.drivesNextLink.Length() == 0)
 							{
@@ -509,7 +509,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Mode 3 is requested when eoe is set and mode 1 otherwise. Both go through the same a()
+		/// Mode 3 is requested when listSharedItems is set and mode 1 otherwise. Both go through the same a()
 		/// call as Refresh (mode 0) and ExecuteRequest (mode 2).
 		/// </summary>
 		private sealed class RequestMetadataStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -611,7 +611,7 @@ namespace CloudStorage
 		}
 		/// <summary>
 		/// Polls the copy-status URL and normalises three outputs: O (percent text), k (status) and
-		/// eny (resource id). States 1 to 4 resume after each of the four JSON lookups.
+		/// copiedResourceId (resource id). States 1 to 4 resume after each of the four JSON lookups.
 		/// </summary>
 		private sealed class MonitorCopyStatusStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
 		{
@@ -675,8 +675,8 @@ namespace CloudStorage
 									else
 									{
 										// jy checks that j is set before the flags are raised. A
-										// missing URL fails with this message and leaves eov, eox
-										// and eow as they were.
+										// missing URL fails with this message and leaves decodeQuery, completeUrl
+										// and preAuthenticatedUrl as they were.
 										this.owner.CheckNotEmpty(this.owner.copyStatusUrl.GetText(), "CopyStatusURL must be set before calling this method.");
 										bool flag;
 										// All three flags are set to true before T runs, so the
@@ -797,7 +797,7 @@ namespace CloudStorage
 			}
 		}
 		/// <summary>
-		/// Resumes an upload session by requesting the URL in eol. jy rejects an empty eol first,
+		/// Resumes an upload session by requesting the URL in uploadSessionUrl. jy rejects an empty uploadSessionUrl first,
 		/// and the three flags are raised before the request, as in the copy-status poll.
 		/// </summary>
 		private sealed class ResumeSessionStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -903,7 +903,7 @@ namespace CloudStorage
 
 		/// <summary>
 		/// Sends a caller-built request. It checks the method and the path, builds the URL, sends
-		/// it through p, then handles the response through a(eok) and, when S() reports one, a
+		/// it through p, then handles the response through a(chunk) and, when S() reports one, a
 		/// follow-up read into a fresh buffer.
 		/// </summary>
 		private sealed class SendRequestStateMachine : System.Runtime.CompilerServices.IAsyncStateMachine
@@ -967,8 +967,8 @@ namespace CloudStorage
 									throw new ApiException(202, "RequestPath must not be empty.");
 								}
 								this.urlBuilder = new TextBuffer2();
-								// A path that starts with the eob prefix is taken as a full URL.
-								// It is used unchanged and sets eox and eov. The length test comes
+								// A path that starts with the baseUrl prefix is taken as a full URL.
+								// It is used unchanged and sets completeUrl and decodeQuery. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
 								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.baseUrl.Length() && ((CharsetHolder)this.owner).W(this.owner.baseUrl.GetText(), this.requestPath, this.owner.baseUrl.Length()) == 0)
 								{
@@ -1011,9 +1011,9 @@ namespace CloudStorage
 							}
 						}
 						awaiter.GetResult();
-						// S() decides whether the response gets a follow-up read. ce prepares the
-						// buffer and Gs fills it. When S() is false, the last awaited step is
-						// a(eok).
+						// IsResponseTrue() decides whether the response gets a follow-up read. ce prepares the
+						// buffer and Gs fills it. When IsResponseTrue() is false, the last awaited step is
+						// a(chunk).
 						hasQuery = ((ClientBase)this.owner).IsResponseTrue();
 						if (hasQuery)
 						{
@@ -1067,7 +1067,7 @@ namespace CloudStorage
 				{
 					System.Runtime.CompilerServices.TaskAwaiter awaiter;
 					DriveBrowser.ResolveItemStateMachine stateMachine;
-					// States 1 and 2 resume inside the folder branch, so the lookup and the pf()
+					// States 1 and 2 resume inside the folder branch, so the lookup and the ItemType()
 					// check are skipped there. The item was already checked on the first pass.
 					if (num != 1 && num != 2)
 					{
@@ -1088,7 +1088,7 @@ namespace CloudStorage
 								this.errorBuilder = new TextBuffer2();
 								// The parts join into "Could not find an item in the Resources
 								// collection property with the specified resource id." The message
-								// says "path" when eoi is empty, which matches which key was used
+								// says "path" when remoteId is empty, which matches which key was used
 								// for the lookup.
 								this.errorBuilder.Set("Could not find an item in the Resource");
 								this.errorBuilder.Append("s collection property");
@@ -1110,7 +1110,7 @@ namespace CloudStorage
 						}
 						awaiter.GetResult();
 					}
-					// The pf() test runs only on the first pass. On resume, num alone keeps the
+					// The ItemType() test runs only on the first pass. On resume, num alone keeps the
 					// machine in this branch.
 					if (num == 1 || num == 2 || this.item.ItemType() == 0)
 					{

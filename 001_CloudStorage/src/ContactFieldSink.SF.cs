@@ -1,7 +1,7 @@
 namespace CloudStorage {
 	/// <summary>ShareFile user (contact): text1 id, text2 first name, text3 last name, text4 company, text5 email,
-	/// text6 creation date. The short getters give the UserList event's values in its order: Y id, S first name,
-	/// J last name, e company, o email, b creation date.</summary>
+	/// text6 creation date. The getters give the UserList event's values in its order: GetId, S first name,
+	/// J last name, e company, o email, GetCreationDate.</summary>
 	internal sealed partial class ContactFieldSink {
 		public void Clear() { Reset(); }
 		public void SetId(string value) { text1.Set(value); }

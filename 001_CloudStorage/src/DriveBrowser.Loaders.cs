@@ -107,7 +107,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       await SendCommandAsync(buffer.GetText(), 1, "");
 
-      // When iby is set, the same kind of listing was requested last time, and a stored link is
+      // When accumulateResults is set, the same kind of listing was requested last time, and a stored link is
       // reused, ds() is skipped.
       if(((accumulateResults && (lastListingKind == chunkSize)) && flagA))
       {}
@@ -220,7 +220,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       for(index = 1;index<=count;index++)
       {
         item = new ItemSink();
-        // When eoe is set, the item data is read from the element's remoteItem object.
+        // When listSharedItems is set, the item data is read from the element's remoteItem object.
         requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
         await ReadItemAsync(requestBuilder.GetText(), item);
         Gm(item);

@@ -214,7 +214,7 @@ namespace CloudStorage {
 						if (hasSize)
 							Sink.SetSize(Owner.GetResponseLong());
 						// Step 18 depends on this reference, so step 17 must run first. The
-						// "/file" lookup passes 0 to NT when the key is present and 1 when it is
+						// "/file" lookup passes 0 to SetItemType when the key is present and 1 when it is
 						// absent.
 						fileSink = Sink;
 						break;

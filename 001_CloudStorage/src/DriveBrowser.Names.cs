@@ -102,7 +102,7 @@ namespace CloudStorage {
 			return machine.Builder.Task;
 		}
 
-		/// <summary>Creates the upload session of an item (its URL into eol); isOverwrite: a new item by name.</summary>
+		/// <summary>Creates the upload session of an item (its URL into uploadSessionUrl); isOverwrite: a new item by name.</summary>
 		private Task CreateUploadSessionAsync(ItemSink item, bool isOverwrite) {
 			UploadSessionCreator machine = new UploadSessionCreator();
 			machine.Builder = AsyncTaskMethodBuilder.Create();

@@ -19,7 +19,7 @@ namespace CloudStorage {
             TextBuffer2 tempFile = new TextBuffer2();
             bool hasUploaded = false;
             long byteCount = GetUploadSize(chunk);
-            // Nothing is sent when pf() is nonzero, or when the content is empty and this is not a
+            // Nothing is sent when ItemType() is nonzero, or when the content is empty and this is not a
             // new upload.
             if (Item.ItemType() == 0 && (byteCount != 0 || IsNewUpload)) {
                 // Encrypted content is written to a temporary file first, so the size sent must be
@@ -155,7 +155,7 @@ namespace CloudStorage {
         async Task ChunkRangeUploader(long ChunkStart, string SessionUrl) {
             q(0, ChunkStart - 1, ChunkStart);
             bool isFinal = await CanSkipUploadAsync(SessionUrl);
-            // The range request is skipped only when CanSkipUploadAsync returns true and eok holds
+            // The range request is skipped only when CanSkipUploadAsync returns true and chunk holds
             // no bytes.
             if (!isFinal || chunk.GetLength() != 0) {
                 try {

@@ -24,17 +24,17 @@ namespace CloudStorage
 			SetQueryParameter("supportsAllDrives", "true");
 			if (inSharedDrive)
 			{
-				// Items from shared drives are requested only when edd is set, and the call is
+				// Items from shared drives are requested only when inSharedDrive is set, and the call is
 				// then scoped to one drive id.
 				SetQueryParameter("includeItemsFromAllDrives", "true");
 				jM("driveId", sharedDriveId.GetText());
 			}
-			// pageSize is sent only when edh is not -1, so -1 leaves the page size to the service.
+			// "pageSize" is sent only when pageSize is not -1, so -1 leaves the page size to the service.
 			r((pageSize != -1), "pageSize", pageSize);
 
 			await SendRequest(changesServiceURL, 1, "");
 
-			// The stored list is kept only when iby is set and a token from ecx exists, so pages
+			// The stored list is kept only when iby is set and a token from changesToken exists, so pages
 			// can accumulate; otherwise each call starts from an empty list.
 			if ((!iby) || (changesToken.Length() == 0))
 			{
@@ -108,7 +108,7 @@ namespace CloudStorage
 			{
 				ObjectList2 files = new ObjectList2();
 				// Files are fetched one request per id, in input order, and are published only
-				// after all succeed, so a failure leaves ecu untouched.
+				// after all succeed, so a failure leaves resources untouched.
 				for (int folderIndex = 0; folderIndex < folderIdList.Count(); folderIndex++)
 				{
 					UploadRequest currentFile = new UploadRequest();

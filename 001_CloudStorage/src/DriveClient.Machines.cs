@@ -1823,7 +1823,7 @@ namespace CloudStorage {
 			}
 
 			private async Task RunAsync() {
-				// Ends a run of requests that kept their state (icq): the flag is lowered and the request state reset.
+				// Ends a run of requests that kept their state (keepRequestState): the flag is lowered and the request state reset.
 				DriveClient c = owner;
 				c.batchInProgress = false;
 				c.ResetState();

@@ -4,10 +4,10 @@ using System.Threading.Tasks;
 namespace CloudStorage {
 	/// <summary>
 	/// DriveClient's other half: the second names under which its other files reach its fields,
-	/// settings and steps. Lists: ecu the resources (fileList; a revision listing fills it too), ecs the permissions
-	/// (excludedFileIds), ecv the shared drives (stringsList), ecr the changes (fieldsList). ecq the About record
-	/// (requestOptions), edt the fields mode (defaultFieldsMode), edo the resumable upload's session URL (fileName),
-	/// ecx/edj the changes page token and start page token, w the drive id, eds UseDomainAdminAccess, icq the flag that
+	/// settings and steps. Lists: resources (fileList; a revision listing fills it too), permissionList
+	/// (excludedFileIds), sharedDrives (stringsList), changes (fieldsList). about the About record
+	/// (requestOptions), fieldsMode (defaultFieldsMode), resumeUrl the resumable upload's session URL (fileName),
+	/// changesToken/startToken the changes page token and start page token, sharedDriveId the drive id, domainAdminAccess UseDomainAdminAccess, keepRequestState the flag that
 	/// keeps the request state between the requests of one call (isDirty), credentials the OAuth authorizer.
 	/// </summary>
 	internal partial class DriveClient {

@@ -25,7 +25,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>A drive item (file or folder) as read from Graph (setters as ReadResource calls them, getters as
-	/// the listing events and uploads read them). S(i) picks the hash T() gives: 0 CRC32, 1 SHA-1, 2 QuickXor.</summary>
+	/// the listing events and uploads read them). SelectHash(i) picks the hash Hash() gives: 0 CRC32, 1 SHA-1, 2 QuickXor.</summary>
 	internal sealed class ResourceItem {
 		private string id = "", name = "", path = "", parentPath = "", parentId = "", driveId = "", description = "";
 		private string created = "", modified = "", fsCreated = "", fsModified = "", eTag = "", mimeType = "", webUrl = "";

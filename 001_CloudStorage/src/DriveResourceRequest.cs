@@ -464,7 +464,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
     EnsureResourceSelected();
     ResourceItem item = new ResourceItem();
     FetchResource(GetRemoteId(), GetRemotePath(), relativePath.GetText(), item);
-    // Only files can be downloaded. pR is the folder flag set by ReadResource, where 0 means the
+    // Only files can be downloaded. ItemType() is the folder flag set by ReadResource, where 0 means the
     // item has a "/file" facet.
     if (item.ItemType() != 0) throw new ServiceException(607, "The currently selected resource is a folder and cannot be downloaded.");
     DownloadItem(item.Size());

@@ -2,8 +2,8 @@ namespace CloudStorage {
 	/// <summary>ShareFile item record (ItemSyncClient's item lists; ItemData is the same record): text1 id, text2 name,
 	/// text3 parent id, text4 path, text5 creator first name, text6 creator last name, text7 creation date,
 	/// text8 description, text9 expiration date, longValue size, intValue item type. The short getters give the
-	/// ItemList event's values in its order: r id, W name, U parent id, K path, p creator first name, q type,
-	/// J creator last name, T creation date, H description, C expiration date, S size.</summary>
+	/// ItemList event's values in its order: GetId, W name, U parent id, GetPath, GetCreatorFirstName, GetItemType,
+	/// GetCreatorLastName, GetCreationDate, H description, C expiration date, GetSize.</summary>
 	internal sealed partial class ItemDetailWriter {
 		public void SetId(string value) { text1.Set(value); }
 		public string GetId() { return text1.GetText(); }

@@ -25,7 +25,7 @@ namespace CloudStorage {
 		public void SetCrc32(string v) { SetSha256Hash(v); }
 		public void SetSha1(string v) { SetClientId(v); }
 		public void SetQuickXor(string v) { SetSha512Hash(v); }
-		/// <summary>Chooses the hash r() gives: 0 CRC32, 1 SHA-1, 2 QuickXor.</summary>
+		/// <summary>Chooses the hash Hash() gives: 0 CRC32, 1 SHA-1, 2 QuickXor.</summary>
 		public void SelectHash(int v) { SetHashAlgorithm(v); } public string Hash() { return GetHashValue(); }
 		public void SetSize(long v) { SetTimestamp(v); } public long Size() { return GetTimestamp(); }
 		public void SetItemType(int v) { SetKeySize(v); } public int ItemType() { return GetKeySize(); }

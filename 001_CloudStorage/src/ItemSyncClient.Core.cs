@@ -469,7 +469,7 @@ AddHeaderIfValue("type", userListType.GetText());
  /// <summary>
  /// Reads or writes a named setting. In the read form the value comes back as "True"/"False" or
  /// text; in the write form the value is stored and an empty string is returned. Unknown names go
- /// to eue when it handles them, then to the base class.
+ /// to authorizer when it handles them, then to the base class.
  /// </summary>
  internal async Task<string> ResolveParameterAsync(CommandRequest request) {
  string result;

@@ -3,11 +3,11 @@ using System.Threading.Tasks;
 namespace CloudStorage {
   /// <summary>
   /// ItemSyncClient's other half: the second names under which its other files reach its fields and
-  /// methods. Lists: est the items (shareItems), esu the share links (entityList), esw the users (noteList), esv
-  /// the permissions (linkList); etp the id an answer gives (tempPath), etn the new link's URI (uploadId), eue the
-  /// OAuth state, ics the scratch text (ExtraBuffer), eth the chunk being sent (checksumBuffer), jx the encrypted
-  /// copy's path (resolvedPath); the user fields of UpdateUser (y/firstName, etl/lastName, V/company) and the new
-  /// folder's name (etq/folderName) are folderId2, emailAddress2, sessionToken and label. Each command's answer is
+  /// methods. Lists: items (shareItems), links the share links (shareLinks), userList the users (users), esv
+  /// the permissions (permissionList); answerId the id an answer gives (responseId), linkUri the new link's URI (newLinkUri), authorizer the
+  /// OAuth state, ics the scratch text (ExtraBuffer), chunk the chunk being sent (chunkData), encryptedPath the encrypted
+  /// copy's path (encryptedCopyPath); the user fields of UpdateUser (y/firstName, etl/lastName, V/company) and the new
+  /// folder's name (etq/folderName) are userFirstName, userLastName, userCompany and newFolderName. Each command's answer is
   /// read by the list readers below (pW/pI items, m links, pU users, pA permissions).
   /// </summary>
   internal partial class ItemSyncClient {

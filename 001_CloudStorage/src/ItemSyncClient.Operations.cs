@@ -125,7 +125,7 @@ namespace CloudStorage {
 
 		private async Task<string> CreateFileAsync(string fileName, string parentId)
 		{
-			// Starts as an empty string, but is overwritten by the value read from etp after pe()
+			// Starts as an empty string, but is overwritten by the value read from answerId after pe()
 			// completes.
 			string item_id = "";
 			pd();

@@ -47,7 +47,7 @@ namespace CloudStorage
 					break;
 				case 7:
 					await ReadToBufferAsync("/json/ChunkUri",fallbackItemId);
-					// With ick set, the same ChunkUri is also stored in primaryItemId.
+					// With streamedUpload set, the same ChunkUri is also stored in primaryItemId.
 					if (streamedUpload) {
 						await ReadToBufferAsync("/json/ChunkUri",primaryItemId);
 					}

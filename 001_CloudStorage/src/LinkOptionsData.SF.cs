@@ -2,7 +2,7 @@ namespace CloudStorage {
 	/// <summary>ShareFile share link: text1 id, text2 URI, text3 title, text4 creation date, text5 expiration date,
 	/// int1 access level, int2 max downloads (-1: no limit), int3 total downloads, int4 share type (0 send, 1 request),
 	/// flag1 view only, flag2 notify on use. The short getters give the LinkList event's values in its order:
-	/// J id, S title, x URI, p share type, q access level, r expiration, n creation date, K view only,
+	/// GetId, S title, GetUri, GetShareType, q access level, r expiration, GetCreationDate, K view only,
 	/// v max downloads, Y total downloads, o notify on use.</summary>
 	internal sealed partial class LinkOptionsData {
 		public void Clear() { Reset(); }

@@ -127,10 +127,10 @@ namespace CloudStorage {
 			}
 			if (this.webServer.M()) {
 				this.webServer.J(true);
-				// The deadline is now plus BrowserResponseTimeout scaled by asy. A timeout of 0 or
+				// The deadline is now plus BrowserResponseTimeout scaled by timeoutUnitMs. A timeout of 0 or
 				// less means the wait has no limit.
 				if (this.BrowserResponseTimeout > 0) this.browserDeadline = MonotonicClock.NowMilliseconds() + this.BrowserResponseTimeout * this.timeoutUnitMs;
-				// The wait ends when the listener stops or hef is set.
+				// The wait ends when the listener stops or waitOver is set.
 				while (this.webServer.x() && !this.waitOver) {
 					await this.HandleNextEventAsync();
 					await this.webServer.k();
@@ -188,7 +188,7 @@ namespace CloudStorage {
 			if (!string.IsNullOrEmpty(this.currentAccessToken)) {
 				return;
 			}
-			// For provider 1, empty issuer and subject default to P.
+			// For provider 1, empty issuer and subject default to clientId.
 			if (this.JwtServiceProvider == 1) {
 				if (StringUtil2.IsNullOrEmpty(this.JwtIssuer)) {
 					this.JwtIssuer = this.clientId;
@@ -286,7 +286,7 @@ namespace CloudStorage {
 			TextBuffer2 FormBody = new TextBuffer2();
 
 			FormBody.Append("grant_type=password");
-			// When Username is set, P goes out as client_id. Otherwise P itself is sent as the
+			// When Username is set, clientId goes out as client_id. Otherwise clientId itself is sent as the
 			// username.
 			if (this.Username.Length > 0) {
 				FormBody.Append("&client_id=");

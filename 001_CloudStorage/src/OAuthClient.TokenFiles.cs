@@ -87,8 +87,8 @@ namespace CloudStorage {
       if (cachedTokenKeys.Count == 0) {
         await fS();
       }
-      // hfd holds four strings per key in hfc: access token, refresh token, timestamp, expires-in.
-      // Key index 2 maps to hfd[8..11].
+      // cachedTokenValues holds four strings per key in cachedTokenKeys: access token, refresh token, timestamp, expires-in.
+      // Key index 2 maps to cachedTokenValues[8..11].
       int index = cachedTokenKeys.IndexOf(ClientKey());
       if (index >= 0) {
         tokens[0] = cachedTokenValues[index * 4];
@@ -100,7 +100,7 @@ namespace CloudStorage {
     }
 
     /// <summary>
-    /// Reloads the cache from file Xi, clearing both lists first; an empty Xi means no file is used
+    /// Reloads the cache from file cacheFile, clearing both lists first; an empty cacheFile means no file is used
     /// and the cache stays empty.
     /// </summary>
     protected async System.Threading.Tasks.Task ReadTokenFileAsync() {
@@ -230,7 +230,7 @@ namespace CloudStorage {
         WriteInfo("Writing OAuth token information to file '" + cacheFile + "'.");
         try {
           try {
-            // IndexOf returns -1 for an unknown key, giving a negative index into hfd; the
+            // IndexOf returns -1 for an unknown key, giving a negative index into cachedTokenValues; the
             // resulting exception is wrapped as ApiException 304.
             int count = cachedTokenKeys.IndexOf(accountKey);
             string key = accountKey + "OauthToken=" + cachedTokenValues[count * 4] + "\r\nOauthRefreshToken=" + cachedTokenValues[count * 4 + 1] + "\r\nOauthTokenTimestamp=" + cachedTokenValues[count * 4 + 2] + "\r\nOauthTokenExpiresIn=" + cachedTokenValues[count * 4 + 3];
@@ -291,7 +291,7 @@ namespace CloudStorage {
     }
 
     public async System.Threading.Tasks.Task OAuthConnect() {
-      // Setting hef before delegating changes how the shared completion path runs for a connect.
+      // Setting waitOver before delegating changes how the shared completion path runs for a connect.
       waitOver = true;
       await ForwardBaseCompleteAsync();
     }

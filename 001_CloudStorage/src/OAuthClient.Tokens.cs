@@ -107,8 +107,8 @@ internal partial class OAuthClient: HttpRequestSender {
     return token;
   }
   private async Task SaveTokenRecordAsync(string key, string accessToken, string refreshToken, long issuedAt, long expiresIn, bool save) {
-    // Each key in hfc owns four consecutive hfd entries (access token, refresh token, issue time,
-    // lifetime), so key index i maps to hfd slots i*4 through i*4+3.
+    // Each key in cachedTokenKeys owns four consecutive cachedTokenValues entries (access token, refresh token, issue time,
+    // lifetime), so key index i maps to cachedTokenValues slots i*4 through i*4+3.
     int index = cachedTokenKeys.IndexOf(key);
     if (index >= 0) {
       // The four slots are removed highest first so earlier removals do not shift the positions

@@ -348,8 +348,8 @@ namespace CloudStorage {
             string error;
             error = "authorization_pending";
             // error starts as "authorization_pending" only so the first pass enters the loop.
-            // Polling stops on cancellation (hef), when the remaining time c runs out, once hdm is
-            // filled, or on any reply other than authorization_pending. For example, c = 600 with
+            // Polling stops on cancellation (waitOver), when the remaining time deviceSecondsLeft runs out, once currentAccessToken is
+            // filled, or on any reply other than authorization_pending. For example, deviceSecondsLeft = 600 with
             // PollingInterval = 5 allows at most 120 requests.
             while ((!this.waitOver && this.deviceSecondsLeft > 0 && string.IsNullOrEmpty(this.currentAccessToken) && StringUtil2.EqualsIgnoreCase(error, "authorization_pending")))
             {
@@ -372,7 +372,7 @@ namespace CloudStorage {
 
         private async System.Threading.Tasks.Task GetToken(bool isRefresh)
         {
-            // The assertion flow (m == 4) skips the ClientId and AuthorizationCode checks, because
+            // The assertion flow (clientProfile == 4) skips the ClientId and AuthorizationCode checks, because
             // neither assertion body below uses the authorization code. ServerTokenURL is still
             // required for every flow.
             if (!(this.clientProfile == 4))
@@ -477,8 +477,8 @@ namespace CloudStorage {
                 body.Append(String.Concat("&grant_type=", (isRefresh ? "refresh_token" : "authorization_code")));
             }
 
-            // When both Office 365 settings are present and fh() is empty, the discovery address
-            // is passed to fv before the token request is sent.
+            // When both Office 365 settings are present and ReadOffice365Resource() is empty, the discovery address
+            // is passed to StoreOffice365Resource before the token request is sent.
             if ((string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false && string.IsNullOrEmpty(this.ReadOffice365Resource()) == true))
             {
                 this.StoreOffice365Resource("https://api.office.com/discovery/");
@@ -498,7 +498,7 @@ namespace CloudStorage {
 
             await this.e(this.serverTokenUrl, body.GetText(), true);
             // Service discovery runs only after an authorization-code exchange that produced a
-            // non-empty hdm with both Office 365 settings present. A refresh never triggers it.
+            // non-empty currentAccessToken with both Office 365 settings present. A refresh never triggers it.
             if ((isRefresh == false && string.IsNullOrEmpty(this.currentAccessToken) == false && string.IsNullOrEmpty(this.Office365ServiceCapability) == false && string.IsNullOrEmpty(this.Office365ServiceApiVersion) == false))
             {
                 await this.fC();
@@ -602,7 +602,7 @@ namespace CloudStorage {
                 throw new ApiException(812, "An Office 365 service matching the specified capability and API version could not be found.");
             }
 
-            // The matched resource id is passed to fv before fm(true) is called.
+            // The matched resource id is passed to StoreOffice365Resource before fm(true) is called.
             this.StoreOffice365Resource(resourceId);
             await this.fm(true);
         }

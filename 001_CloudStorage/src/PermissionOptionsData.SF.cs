@@ -1,9 +1,9 @@
 namespace CloudStorage {
 	/// <summary>ShareFile permission of a user on an item: text1 user (principal) id, text2 item id, flag1 can upload,
 	/// flag2 can download, flag3 can delete, flag4 can manage permissions, flag5 can view, flag6 notify on upload,
-	/// flag7 notify on download, flag8 is owner. Setters a, e, v, M, l, S, J, I and b, n (ids, as SaveSessionAsync
-	/// reads them); getters as BuildPermissionBody writes them: r user, b item, l upload, M download, I view,
-	/// e delete, a manage, n notify on upload, S notify on download, J is owner.</summary>
+	/// flag7 notify on download, flag8 is owner. The setters are named by the field they set (SaveSessionAsync
+	/// reads the permission into them), the getters by the field they give (BuildPermissionBody writes them:
+	/// GetUserId, GetItemId, CanUpload, CanDownload, CanView, CanDelete, CanManagePermissions, NotifyOnUpload, NotifyOnDownload, IsOwner).</summary>
 	internal sealed partial class PermissionOptionsData {
 		public void Clear() { Reset(); }
 		public void SetUserId(string value) { text1.Set(value); }
