@@ -977,7 +977,7 @@ internal sealed class MarkupReader : StringUtil {
   }
 
   /// <summary>
-  /// A six-letter name matching SCRIPT through ByteArrayHelper.ea turns on script mode, where later
+  /// A six-letter name matching SCRIPT through ByteArrayHelper.AreEqual turns on script mode, where later
   /// start tags are read as text.
   /// </summary>
   private void StartElement(bool isEmpty) {

@@ -5,7 +5,7 @@ using System.Text.RegularExpressions;
 
 // The tree and name records of MarkupReader (the sync family's XML reader).
 namespace CloudStorage {
-	/// <summary>An element or attribute name: prefix (N), namespace URI (b), local name (pyz), as written (d).</summary>
+	/// <summary>An element or attribute name: prefix (Prefix), namespace URI (NamespaceUri), local name (LocalName), as written (FullName).</summary>
 	internal sealed class QualifiedName2 {
 		public string Prefix = "";
 		public string NamespaceUri = "";
@@ -130,7 +130,7 @@ namespace CloudStorage {
 	}
 
 	/// <summary>An element of the tree MarkupReader builds: its name, lists, text and spans in the buffer
-	/// (pxg..pxh the whole element, Q..pxi its content).</summary>
+	/// (Start..End the whole element, ContentStart..ContentEnd its content).</summary>
 	internal sealed class ParseNode {
 		private readonly ParseNode parent;
 		private readonly QualifiedName2 name;

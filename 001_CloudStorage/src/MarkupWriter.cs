@@ -73,8 +73,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>
-	/// Writes an XML document element by element. The text is kept until l() closes the document, and
-	/// then goes to the output file, the output stream, or stays in memory (x()).
+	/// Writes an XML document element by element. The text is kept until EndDocument() closes the document, and
+	/// then goes to the output file, the output stream, or stays in memory (GetOutput()).
 	/// </summary>
 	internal sealed class OutputWriter : CharsetHolder {
 		private readonly MarkupProcessor processor;

@@ -1,5 +1,5 @@
 namespace CloudStorage {
-	/// <summary>A component's charset: text to bytes (o) and bytes to text (Y).</summary>
+	/// <summary>A component's charset: text to bytes (Encode) and bytes to text (Decode).</summary>
 	internal sealed class TextDecoder {
 		private string charset;
 

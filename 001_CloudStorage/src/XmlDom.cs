@@ -7,7 +7,7 @@ using System.Threading.Tasks;
 
 // The DOM, names, namespaces and helpers of XmlTextParser, written from its calls.
 namespace CloudStorage {
-	/// <summary>An element name: prefix (e), local name (iqm), namespace URI (Q) and the name as written (d).</summary>
+	/// <summary>An element name: prefix (Prefix), local name (LocalName), namespace URI (NamespaceUri) and the name as written (FullName).</summary>
 	internal sealed class QualifiedName {
 		public readonly string Prefix;
 		public readonly string LocalName;
@@ -24,7 +24,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>One xmlns declaration: its namespace URI (e()) and prefix.</summary>
+	/// <summary>One xmlns declaration: its namespace URI (Uri()) and prefix.</summary>
 	internal sealed class NamespaceDeclaration {
 		private readonly string uri;
 		private readonly string prefix;
@@ -83,7 +83,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>An attribute of an element: local name (g()), namespace URI, prefix (H()) and value (S()).</summary>
+	/// <summary>An attribute of an element: local name (LocalName()), namespace URI, prefix (Prefix()) and value (Value()).</summary>
 	internal sealed class XmlAttribute {
 		private readonly string localName;
 		private string uri;
@@ -157,9 +157,9 @@ namespace CloudStorage {
 	}
 
 	/// <summary>
-	/// An element of the DOM that XmlTextParser builds: its name, attributes (inc), declared namespaces
-	/// (inb), text (ind), children, and offsets into the parser's buffer: start tag (ine), content start
-	/// (B), content end (inf) and element end (D).
+	/// An element of the DOM that XmlTextParser builds: its name, attributes (Attributes), declared namespaces
+	/// (Namespaces), text (Text), children, and offsets into the parser's buffer: start tag (Start), content start
+	/// (ContentStart), content end (ContentEnd) and element end (End).
 	/// </summary>
 	internal sealed class XmlNode {
 		private readonly XmlNode parent;
