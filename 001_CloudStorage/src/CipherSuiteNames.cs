@@ -5,8 +5,8 @@ using System.Security.Cryptography;
 using System.Text;
 
 namespace CloudStorage {
-	/// <summary>A TLS cipher suite: its catalog entry (code, key exchange M(), cipher, MAC or AEAD, versions) and, once keyed
-	/// (Init), the record cipher of one direction: I encrypts, b decrypts, x computes the MAC; the key schedule
+	/// <summary>A TLS cipher suite: its catalog entry (code, key exchange GetKeyExchangeKind(), cipher, MAC or AEAD, versions) and, once keyed
+	/// (Init), the record cipher of one direction: Encrypt encrypts, Decrypt decrypts, ComputeMac computes the MAC; the key schedule
 	/// functions of TLS 1.3 (HKDF) and the SSL 3.0 pads are static.</summary>
 	internal sealed class CipherSuiteNames {
 		private sealed class Entry {
@@ -19,7 +19,7 @@ namespace CloudStorage {
 			Catalog.Add(new Entry { Code = code, Name = name, Kx = kx, KxName = kxName, Cipher = cipher, KeyLen = keyLen, IvLen = ivLen, Mac = mac, Prf = prf, MinVersion = minVersion, Aead = cipher == "AESGCM" });
 		}
 		static CipherSuiteNames() {
-			// Key exchange kinds (M()): 1 RSA, 5 DHE_RSA, 7 DH_anon, 11 ECDHE_ECDSA, 12 ECDHE_RSA, 13 ECDH_ECDSA, 14 ECDH_RSA, 15 ECDH_anon, 16 TLS 1.3.
+			// Key exchange kinds (GetKeyExchangeKind()): 1 RSA, 5 DHE_RSA, 7 DH_anon, 11 ECDHE_ECDSA, 12 ECDHE_RSA, 13 ECDH_ECDSA, 14 ECDH_RSA, 15 ECDH_anon, 16 TLS 1.3.
 			Add(0x1301, "TLS_AES_128_GCM_SHA256", 16, "", "AESGCM", 16, 12, "SHA256", "SHA256", 772);
 			Add(0x1302, "TLS_AES_256_GCM_SHA384", 16, "", "AESGCM", 32, 12, "SHA384", "SHA384", 772);
 			Add(0xC02B, "TLS_ECDHE_ECDSA_WITH_AES_128_GCM_SHA256", 11, "ECDHE_ECDSA", "AESGCM", 16, 12, "SHA256", "SHA256", 771);
@@ -180,7 +180,7 @@ namespace CloudStorage {
 			transform.TransformBlock(plain, 0, plain.Length, r, 0);
 			return r;
 		}
-		/// <summary>Decrypts a record's payload (AEAD: checks the tag set by W).</summary>
+		/// <summary>Decrypts a record's payload (AEAD: checks the tag set by SetAeadInputs).</summary>
 		public byte[] Decrypt(byte[] cipherText) {
 			if (entry.Aead) return gcm.Decrypt(nonce, aad, cipherText, tag);
 			if (transform == null) return cipherText;
@@ -196,7 +196,7 @@ namespace CloudStorage {
 		public byte[] GetPad2() { return GetMacHash() == "MD5" ? Md5Pad2 : Sha1Pad2; }
 
 		// ---- statics: SSL 3.0 pads, HKDF ----
-		/// <summary>SSL 3.0 pads: MD5 pad1 (ihl) and pad2 (P), SHA-1 pad1 (ihm) and pad2 (ihn).</summary>
+		/// <summary>SSL 3.0 pads: MD5 pad1 and pad2, SHA-1 pad1 and pad2.</summary>
 		public static readonly byte[] Md5Pad1 = Fill(0x36, 48), Md5Pad2 = Fill(0x5c, 48), Sha1Pad1 = Fill(0x36, 40), Sha1Pad2 = Fill(0x5c, 40);
 		private static byte[] Fill(byte v, int n) { byte[] r = new byte[n]; for (int i = 0; i < n; i++) r[i] = v; return r; }
 

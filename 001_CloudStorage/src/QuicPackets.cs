@@ -5,8 +5,8 @@ using System.Text;
 namespace CloudStorage {
 	/// <summary>
 	/// A QUIC packet (RFC 9000, section 17) with its frames: the long header packets (Initial, 0-RTT, Handshake,
-	/// Retry, Version Negotiation) and the short header 1-RTT packet. Ad writes one protected (RFC 9001, section 5:
-	/// AES-GCM payload, AES header protection) into a datagram, p reads and unprotects the next one.
+	/// Retry, Version Negotiation) and the short header 1-RTT packet. WriteProtected writes one protected (RFC 9001, section 5:
+	/// AES-GCM payload, AES header protection) into a datagram, ReadProtected reads and unprotects the next one.
 	/// The packet number is always written in 4 bytes.
 	/// </summary>
 	internal abstract class QuicPacket {
@@ -157,7 +157,7 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>A long header packet: version, destination (q) and source (C) connection ids.</summary>
+	/// <summary>A long header packet: version, destination and source connection ids.</summary>
 	internal abstract class LongHeaderPacket : QuicPacket {
 		protected int version = 1;
 		protected byte[] sourceId = new byte[0];
@@ -213,7 +213,7 @@ namespace CloudStorage {
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return null; }
 	}
 
-	/// <summary>Retry (RFC 9000 17.2.5): the server's new connection id (v), token (C) and integrity tag.</summary>
+	/// <summary>Retry (RFC 9000 17.2.5): the server's new connection id, token and integrity tag.</summary>
 	internal sealed class RetryPacket : LongHeaderPacket {
 		public byte[] Token = new byte[0];
 		public byte[] Tag = new byte[0];
@@ -321,8 +321,8 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>A sent packet kept for loss detection: number (W), send time (l), size (m), ack-eliciting (x),
-	/// in flight (j).</summary>
+	/// <summary>A sent packet kept for loss detection: number, send time, size, ack-eliciting,
+	/// in flight.</summary>
 	internal sealed class SentPacketInfo {
 		internal long packetNumber;
 		internal long timeSent;
@@ -352,7 +352,7 @@ namespace CloudStorage {
 		private readonly System.IO.MemoryStream ready = new System.IO.MemoryStream();
 
 		/// <summary>Takes a CRYPTO frame's data: -1 when all of it came before, 1 when it lies beyond a gap
-		/// (kept for later), 0 when it continues the stream (b() then gives the new bytes).</summary>
+		/// (kept for later), 0 when it continues the stream (ReadAvailable() then gives the new bytes).</summary>
 		public int Receive(long offset, byte[] data) {
 			if (offset + data.Length <= delivered) return -1;
 			if (offset > delivered) {

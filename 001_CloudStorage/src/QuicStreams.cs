@@ -6,9 +6,9 @@ using System.Threading.Tasks;
 
 namespace CloudStorage {
 	/// <summary>
-	/// Flow control of one stream (RFC 9000, section 4): the peer's limit for what this side sends (H sets it,
-	/// ui is the credit left, b/U report a block once) and the limit this side gives the peer (uB counts what came
-	/// in, x says the window is due for an update, uR moves it on). A stream's counts also go to the connection's.
+	/// Flow control of one stream (RFC 9000, section 4): the peer's limit for what this side sends (RaiseSendLimit sets it,
+	/// GetSendCredit is the credit left, TakeBlocked/GetBlockedLimit report a block once) and the limit this side gives the peer (OnReceived counts what came
+	/// in, IsWindowUpdateDue says the window is due for an update, UpdateReceiveLimit moves it on). A stream's counts also go to the connection's.
 	/// </summary>
 	internal class FlowController {
 		protected readonly IQuicConnection connection;
@@ -97,8 +97,8 @@ namespace CloudStorage {
 
 	/// <summary>
 	/// Congestion control (RFC 9002, section 7: NewReno): the bytes in flight against the congestion window.
-	/// J counts a sent packet, C acknowledged ones (window growth), r lost ones (window halved once per
-	/// recovery period), e discarded ones; p is the window left.
+	/// OnPacketSent counts a sent packet, OnPacketsAcked acknowledged ones (window growth), OnPacketsLost lost ones (window halved once per
+	/// recovery period), OnPacketsDiscarded discarded ones; GetAvailableWindow is the window left.
 	/// </summary>
 	internal sealed class LossDetector {
 		private const int MaxDatagramSize = 1200;
@@ -155,8 +155,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>
-	/// One QUIC stream: the data this side sends (queued by C, cut into STREAM frames by T, handed back when
-	/// lost, r), the data that comes in (e, in order) and its closing (RESET_STREAM, STOP_SENDING, FIN).
+	/// One QUIC stream: the data this side sends (queued by Write, cut into STREAM frames by TakeFrame, handed back when
+	/// lost, OnFrameLost), the data that comes in (Receive, in order) and its closing (RESET_STREAM, STOP_SENDING, FIN).
 	/// </summary>
 	internal sealed class QuicStream {
 		private const int SendBufferSize = 1048576;
@@ -200,10 +200,10 @@ namespace CloudStorage {
 		/// <summary>True once the peer's data has all come (FIN) or the peer reset the stream.</summary>
 		public bool IsReceiveClosed() { return receiveClosed; }
 
-		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. r() is the count taken.</summary>
+		/// <summary>Queues data (and the FIN); throws 135 while the send buffer is full. GetAcceptedCount() is the count taken.</summary>
 		public void Write(byte[] data, int offset, int length, bool fin) {
 			if (finQueued || resetting) throw new ApiException(202, "The stream " + id + " is closed for sending.");
-			// The caller's thread queues, the sender's thread takes (T).
+			// The caller's thread queues, the sender's thread takes (TakeFrame).
 			lock (unsent) {
 				int room = SendBufferSize - (int)unsent.Length;
 				if (room <= 0 && length > 0) {
@@ -334,8 +334,8 @@ namespace CloudStorage {
 	}
 
 	/// <summary>
-	/// The streams of a connection: opening (C, by this side, within the peer's MAX_STREAMS; l, by the peer,
-	/// within this side's), lookup (q), removal (I) and the stream limits of both sides.
+	/// The streams of a connection: opening (OpenLocalStream, by this side, within the peer's MAX_STREAMS; OpenPeerStream, by the peer,
+	/// within this side's), lookup (GetStream), removal (Remove) and the stream limits of both sides.
 	/// </summary>
 	internal sealed class StreamManager {
 		private readonly IQuicConnection connection;

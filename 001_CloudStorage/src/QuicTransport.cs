@@ -5,9 +5,9 @@ using System.Text;
 
 namespace CloudStorage {
 	/// <summary>
-	/// The QUIC transport parameters of one side (RFC 9000, section 18): idle timeout (H, ms), connection data limit
-	/// (f), bidirectional and unidirectional stream limits (n, L), ACK delay exponent (i), max ACK delay (O, ms),
-	/// the initial data limit of each stream (StreamData) and the initial source connection id (hos); Encode and
+	/// The QUIC transport parameters of one side (RFC 9000, section 18): idle timeout (MaxIdleTimeout, ms), connection data limit
+	/// (MaxData), bidirectional and unidirectional stream limits (MaxStreamsBidi, MaxStreamsUni), ACK delay exponent (AckDelayExponent), max ACK delay (MaxAckDelay, ms),
+	/// the initial data limit of each stream (StreamData) and the initial source connection id (InitialSourceConnectionId); Encode and
 	/// Decode give their TLS extension form.
 	/// </summary>
 	internal sealed class TransportParameters {
@@ -76,8 +76,8 @@ namespace CloudStorage {
 		}
 	}
 
-	/// <summary>The connection ids of a QUIC client: its own (x), the server's (I, first a random one, then the one
-	/// the server chose), the original destination id (H) and the spare ids the server issued.</summary>
+	/// <summary>The connection ids of a QUIC client: its own (GetLocalId), the server's (GetRemoteId, first a random one, then the one
+	/// the server chose), the original destination id (GetOriginalId) and the spare ids the server issued.</summary>
 	internal sealed class ConnectionIdSource {
 		private readonly byte[] local = Random(8);
 		private readonly byte[] original = Random(8);

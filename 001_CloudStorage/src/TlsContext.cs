@@ -95,7 +95,7 @@ namespace CloudStorage {
 		public byte[] MasterSecret, Psk, ExporterSecret;
 		/// <summary>The peer's and our certificate.</summary>
 		public CertificateHandle PeerCertificate, LocalCertificate;
-		/// <summary>TLS 1.3 client (O, iit) and server (f, W) application traffic keys and IVs.</summary>
+		/// <summary>TLS 1.3 client (ClientTrafficKey, ClientTrafficIv) and server (ServerTrafficKey, ServerTrafficIv) application traffic keys and IVs.</summary>
 		public byte[] ClientTrafficKey, ClientTrafficIv, ServerTrafficKey, ServerTrafficIv;
 		/// <summary>The HelloRetryRequest cookie and the group it asked for.</summary>
 		public byte[] RetryCookie;
@@ -211,7 +211,7 @@ namespace CloudStorage {
 		// ---- signatures ----
 		private static string SchemeHash(int scheme) { return HostNameMatcher.SchemeHash(scheme); }
 		private static bool IsPss(int scheme) { return (scheme >= 0x0804 && scheme <= 0x0806) || (scheme >= 0x0809 && scheme <= 0x080b); }
-		/// <summary>Verifies the peer's CertificateVerify: TLS 1.3 content with the scheme iiu, else a hash (or MD5+SHA-1).</summary>
+		/// <summary>Verifies the peer's CertificateVerify: TLS 1.3 content with the scheme PeerSignatureScheme, else a hash (or MD5+SHA-1).</summary>
 		public bool VerifyCertificateVerify(byte[] data, byte[] signature, string hashName) {
 			if (IsTls13()) {
 				string hash = SchemeHash(PeerSignatureScheme);
