@@ -260,8 +260,8 @@ namespace CloudStorage {
 			ReportSslStatus(IS(SelectedId));
 			ReportSslStatus("Selected Cipher Suite: " + CipherSuite);
 			// For the older versions 771 and 770, a fixed marker is copied into the last bytes of
-			// bun.iim. This happens only when U() holds and the selected version is not one
-			// CryptoUtils.a accepts.
+			// bun.ServerRandom. This happens only when U() holds and the selected version is not one
+			// CryptoUtils.IsTls13Version accepts.
 			if (U() && !CryptoUtils.IsTls13Version(SelectedId) && !bvp) {
 				byte[] CipherKeyMaterial = null;
 				if (SelectedId == 771) {
@@ -270,7 +270,7 @@ namespace CloudStorage {
 					CipherKeyMaterial = HostNameMatcher.DowngradeToTls11;
 				}
 				if (CipherKeyMaterial != null) {
-					// The marker is right-aligned. For example, with a 32-byte iim and an 8-byte
+					// The marker is right-aligned. For example, with a 32-byte ServerRandom and an 8-byte
 					// marker, bytes 24 to 31 are overwritten.
 					Array.Copy(CipherKeyMaterial, 0, bun.ServerRandom, bun.ServerRandom.Length - CipherKeyMaterial.Length, CipherKeyMaterial.Length);
 				}
@@ -341,7 +341,7 @@ namespace CloudStorage {
 				KeyShareState = null;
 			} else if (CipherSuite.IsEllipticCurve()) {
 				int ServerGroup;
-				// Suites for which fn() holds take the group from the certificate's own key. Other
+				// Suites for which IsFixedEllipticCurve() holds take the group from the certificate's own key. Other
 				// suites use the first group shared with the client.
 				if (CipherSuite.IsFixedEllipticCurve()) {
 					ServerGroup = EcdhKeyExchange.K(((CertificateWrapper)ChainValidator.EcKeyOf(bur)).fco);

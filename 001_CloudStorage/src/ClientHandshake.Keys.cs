@@ -10,7 +10,7 @@ namespace CloudStorage {
             LogHexDump("dhSecret", sharedSecret);
             SecurityContext.Vy();
             CipherSuiteNames suite = SecurityContext.iir.J;
-            // The zero block has hash length, e.g. 32 bytes when T() is 32. It stands in for a
+            // The zero block has hash length, e.g. 32 bytes when GetMacLength() is 32. It stands in for a
             // missing PSK and is also the input for the master-secret extract.
             byte[] zeros = new byte[suite.GetMacLength()];
             if (SecurityContext.Psk == null) {
@@ -19,7 +19,7 @@ namespace CloudStorage {
             LogHexDump("PSK", SecurityContext.Psk);
             byte[] earlySecret = CipherSuiteNames.HkdfExtract(suite.GetHkdfHash(), SecurityContext.Psk, zeros);
             // Key-log lines are written only when KeyLogFile is non-empty, each tagged with the
-            // client random C.
+            // ClientRandom.
             if (KeyLogFile.Length > 0) AppendToLog("CLIENT_EARLY_TRAFFIC_SECRET", SecurityContext.ClientRandom, earlySecret);
             LogHexDump("Tls13_EarlySecret", earlySecret);
             byte[] emptyHash = HashFactory.b(suite.GetMacHash()).ComputeHash(CharsetHolder.awa);
@@ -42,7 +42,7 @@ namespace CloudStorage {
             ServerHandshakeTrafficSecret = CipherSuiteNames.DeriveSecret(suite.GetHkdfHash(), handshakeSecret, HostNameMatcher.ServerHandshakeTrafficLabel, transcriptHash, HostNameMatcher.LabelPrefixKind);
             if (KeyLogFile.Length > 0) AppendToLog("SERVER_HANDSHAKE_TRAFFIC_SECRET", SecurityContext.ClientRandom, ServerHandshakeTrafficSecret);
             LogHexDump("Tls13_ServerHandshakeTrafficSecret", ServerHandshakeTrafficSecret);
-            // Key length comes from p() and IV length from x(), both with an empty context.
+            // Key length comes from GetKeyLength() and IV length from GetIvLength(), both with an empty context.
             byte[] clientKey = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("key"), CharsetHolder.awa, suite.GetKeyLength(), HostNameMatcher.LabelPrefixKind);
             LogHexDump("Tls13_ClientHandshakeKey", clientKey);
             byte[] clientIv = CipherSuiteNames.HkdfExpandLabel(suite.GetHkdfHash(), ClientHandshakeTrafficSecret, StringUtil2.RawBytes("iv"), CharsetHolder.awa, suite.GetIvLength(), HostNameMatcher.LabelPrefixKind);
@@ -141,14 +141,14 @@ namespace CloudStorage {
         private void ProcessRsaClientKeyExchange(ByteReader reader, int length) {
             this.ReportSslStatus("ClientKeyExchange message with rsa encrypted pre-master-secret received");
             int encryptedLength = length;
-            // When SecurityContext.uX() holds, the ciphertext carries a two-byte length prefix.
+            // When SecurityContext.IsTls10To12() holds, the ciphertext carries a two-byte length prefix.
             // Otherwise the whole body of length bytes is the ciphertext.
             if (SecurityContext.IsTls10To12()) {
                 encryptedLength = reader.ReadInt16();
             }
             byte[] encrypted = reader.ReadBytes(encryptedLength);
             byte[] preMasterSecret = SecurityContext.DecryptPreMaster(encrypted);
-            // The expected bytes come from iik. For 771 (0x0303), both majorVersion and
+            // The expected bytes come from OfferedVersion. For 771 (0x0303), both majorVersion and
             // minorVersion are 3.
             short majorVersion = (byte) (SecurityContext.OfferedVersion >> 8);
             short minorVersion = (byte) (SecurityContext.OfferedVersion & 255);
@@ -288,7 +288,7 @@ namespace CloudStorage {
                     groups.WriteUInt16(groupId);
                     bool sendShare = PreferredKeyGroups.Contains(groupName);
                     // With iiw set, PreferredKeyGroups is ignored and only the group equal to
-                    // SecurityContext.iix gets a key share.
+                    // SecurityContext.RetryGroup gets a key share.
                     if (SecurityContext.iiw) {
                         sendShare = groupId == SecurityContext.RetryGroup;
                     }
@@ -320,7 +320,7 @@ namespace CloudStorage {
                 }
                 this.WriteExtension(extensions, 10, groups.ToArray(), 2);
                 this.WriteExtension(extensions, 51, keyShares.ToArray(), 2);
-                // 44 is sent only with iiw set and SecurityContext.A present, as raw bytes behind
+                // 44 is sent only with iiw set and SecurityContext.RetryCookie present, as raw bytes behind
                 // a two-byte length.
                 if (IsVersionFlagSet() && SecurityContext.iiw && SecurityContext.RetryCookie != null) {
                     this.WriteExtension(extensions, 44, SecurityContext.RetryCookie, 2);
@@ -435,7 +435,7 @@ namespace CloudStorage {
             LogHexDump("masterSecret", masterSecret);
             LogHexDump("data for hsMessages", messages);
             // Three paths: a combined MD5/SHA-1 digest, a value from the sending side's suite over
-            // the transcript hash, or PreviousContext.S over the transcript hash.
+            // the transcript hash, or PreviousContext.ComputeVerifyData over the transcript hash.
             if (context.IsSsl3()) {
                 return ComputeMd5Sha1Prf(senderLabel, masterSecret, messages);
             }
@@ -449,7 +449,7 @@ namespace CloudStorage {
             else {
                 byte[] digest = context.HashTranscript(messages);
                 CipherSuiteNames suite = context.c.J;
-                // If c has no suite yet, the iir suite supplies fk().
+                // If c has no suite yet, the iir suite supplies GetPrfHash().
                 if (suite == null) suite = context.iir.J;
                 return PreviousContext.ComputeVerifyData(masterSecret, senderLabel, digest, suite.GetPrfHash());
             }
@@ -521,7 +521,7 @@ namespace CloudStorage {
 
         /// <summary>
         /// Session values are applied after PreviousContext's, so a resumable session for
-        /// ServerName wins. Only the local random is filled: C on a client, iim on a server.
+        /// ServerName wins. Only the local random is filled: ClientRandom on a client, ServerRandom on a server.
         /// </summary>
         private TlsContext CreateContext() {
             TlsContext context = new TlsContext();
@@ -587,8 +587,8 @@ namespace CloudStorage {
                 LogHexDump("Server MAC Key", serverMacKey);
                 byte[] clientKey = reader.ReadBytes(suite.GetKeyLength());
                 byte[] serverKey = reader.ReadBytes(suite.GetKeyLength());
-                // When fx() holds, final keys of length Y() are re-derived with the client random
-                // first. The IVs then come from a separate 2*x() block, not from the key block.
+                // When IsExport() holds, final keys of length GetExportKeyLength() are re-derived with the client random
+                // first. The IVs then come from a separate 2*GetIvLength() block, not from the key block.
                 if (suite.IsExport()) {
                     seed = HostNameMatcher.Concat(context.ClientRandom, context.ServerRandom);
                     clientKey = context.ComputePrf(clientKey, HostNameMatcher.ClientWriteKeyLabel, seed, suite.GetExportKeyLength());
@@ -609,7 +609,7 @@ namespace CloudStorage {
 
         /// <summary>
         /// Versions 768 to 771 each need their own flag. With the version flag set, 771 is accepted
-        /// regardless, plus whatever TlsContext.a accepts.
+        /// regardless, plus whatever TlsContext.IsTls13Version accepts.
         /// </summary>
         private bool IsVersionSupported(short version) {
             if (version == 768 && this.IsKeyExchangeFlagSet()) return true;

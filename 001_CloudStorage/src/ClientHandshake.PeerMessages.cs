@@ -66,7 +66,7 @@ namespace CloudStorage
                         break;
                 }
             }
-            // Only the first entry, the end-entity certificate, becomes iin; the full list still
+            // Only the first entry, the end-entity certificate, becomes PeerCertificate; the full list still
             // goes to cP for chain processing.
             if (certificateList.Count > 0)
                 bun.PeerCertificate = new CertificateHandle((byte[])certificateList[0]);
@@ -126,7 +126,7 @@ namespace CloudStorage
                     sigAlgName = "SHA384";
             }
             byte[] toVerify = null;
-            // Here R builds the input from iil and the transcript. It is not logged, unlike the
+            // Here R builds the input from MasterSecret and the transcript. It is not logged, unlike the
             // hashed forms.
             if (bun.IsSsl3())
             {
@@ -136,7 +136,7 @@ namespace CloudStorage
             {
                 if (bun.IsTls13())
                 {
-                    // With uE the scheme stored above names the algorithm and replaces any
+                    // With IsTls13 the scheme stored above names the algorithm and replaces any
                     // sigAlgName chosen from the fallback.
                     sigAlgName = HostNameMatcher.SchemeHash(bun.PeerSignatureScheme);
                     toVerify = bun.BuildCertificateVerifyContent(handshakeData, false);

@@ -261,11 +261,11 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						// Suites for which fp holds send the parameters unsigned.
+						// Suites for which IsAnonymous holds send the parameters unsigned.
 						if (!Owner.bun.iir.J.IsAnonymous()) {
 							UseMd5Sha1 = Owner.bun.iir.J.UsesRsaAuthentication();
 							HashName = UseMd5Sha1 ? "MD5SHA1" : "SHA1";
-							// When ut holds, a signature-algorithm identifier goes before the
+							// When IsTls12 holds, a signature-algorithm identifier goes before the
 							// signature. sha256 or sha384 replaces sha1 only for RSA-signed
 							// suites, where iio is 1 or 2. DSA suites always use sha1.
 							if (Owner.bun.IsTls12()) {
@@ -891,8 +891,8 @@ namespace CloudStorage {
 						ParamsBytes = ParamsMessage.ToArray();
 						Message = Owner.ja(12);
 						Message.Write(ParamsBytes);
-						// Suites for which fp holds skip the signature. Otherwise MD5SHA1 is used
-						// unless ut holds.
+						// Suites for which IsAnonymous holds skip the signature. Otherwise MD5SHA1 is used
+						// unless IsTls12 holds.
 						if (!Owner.bun.iir.J.IsAnonymous()) {
 							HashName = "MD5SHA1";
 							if (Owner.bun.IsTls12()) {

@@ -173,7 +173,7 @@ namespace CloudStorage
             }
             summary += protocolName;
             CipherSuiteNames cipher = bum.iir.J;
-            // p() is multiplied by 8, so a 16 from p() is reported as 128.
+            // GetKeyLength() is multiplied by 8, so a 16 from GetKeyLength() is reported as 128.
             summary = summary + " Cipher: " + cipher.GetCipherName() + " Cipher strength: " + (cipher.GetKeyLength() * 8).ToString();
             if (!cipher.IsAead())
             {
@@ -362,7 +362,7 @@ namespace CloudStorage
                         groupWriter.WriteUInt8(buj[groupIndex]);
                     }
                     // Extension 11 carries the point formats from buj. It is sent only for suites
-                    // that e() accepts.
+                    // that IsEllipticCurveCode() accepts.
                     v(extensions, 11, groupWriter.ToArray(), 1);
                 }
             }

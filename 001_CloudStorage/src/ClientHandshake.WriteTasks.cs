@@ -565,7 +565,7 @@ namespace CloudStorage
               this.AeadSequence = this.Owner.bum.c.S();
               // In bvp mode the nonce is derived from the static IV and the sequence number, and
               // the additional data is the outer header with the ciphertext length (payload plus
-              // tag size D()).
+              // tag size GetTagLength()).
               if (this.Owner.bvp)
               {
                 this.Iv = this.Owner.bum.c.W();
@@ -584,7 +584,7 @@ namespace CloudStorage
                 this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
                 this.AdditionalDataBuffer.WriteUInt16(this.Length);
               }
-              // The nonce and additional data must be set on the cipher before I() encrypts, since
+              // The nonce and additional data must be set on the cipher before Encrypt() encrypts, since
               // that call uses them.
               this.Owner.bum.c.J.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), (byte[]) null);
               if (this.Owner.bvj)
@@ -624,7 +624,7 @@ namespace CloudStorage
             }
             else
             {
-              // For a non-stream cipher when the session flag uc() is set, a random block of
+              // For a non-stream cipher when the session flag HasExplicitIv() is set, a random block of
               // BlockSize bytes is written ahead of the payload; it must come before the payload
               // so it is encrypted as the first block.
               if (!this.Owner.bum.c.J.IsStreamCipher() && this.Owner.bum.HasExplicitIv())
@@ -639,7 +639,7 @@ namespace CloudStorage
               // before, and is appended to the plaintext buffer before padding, so padding covers
               // payload plus MAC.
               this.Owner.H(this.Payload, this.PlaintextBuffer, this.MacSequence, this.ContentType);
-              // Stream ciphers (ff() true) take no padding; only block ciphers reach the padding
+              // Stream ciphers (IsStreamCipher() true) take no padding; only block ciphers reach the padding
               // step.
               if (!this.Owner.bum.c.J.IsStreamCipher())
               {

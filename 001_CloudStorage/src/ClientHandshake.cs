@@ -733,7 +733,7 @@ namespace CloudStorage
 			
 			// The three secrets must be derived before the keys and IVs below, because those are
 			// expanded from clientTrafficSecret and serverTrafficSecret. Key lengths come from
-			// hi.p() and IV lengths from hi.x().
+			// hi.GetKeyLength() and IV lengths from hi.GetIvLength().
 			clientTrafficSecret = CipherSuiteNames.DeriveSecret(hi.GetHkdfHash(), PreviousContext.MasterSecret, HostNameMatcher.ClientApplicationTrafficLabel, h4, HostNameMatcher.LabelPrefixKind);
 			// Secrets go to the key log only when a log path has been set; an empty path turns
 			// logging off.

@@ -428,8 +428,8 @@ namespace CloudStorage
 			while (true)
 			{
 				// Writes are repeated until the stream has accepted all of length. The count
-				// accepted per call comes from stream.r(). Once everything is written, the loop
-				// keeps yielding while the stream still has unsent data (GT), so the call returns
+				// accepted per call comes from stream.GetAcceptedCount(). Once everything is written, the loop
+				// keeps yielding while the stream still has unsent data (HasQueuedData), so the call returns
 				// only after the data has been handed to the sender.
 				if (written < length && !stream.IsResetting())
 				{

@@ -491,7 +491,7 @@ namespace CloudStorage
                             this.Ok();
                     }
 
-                    // stream.r() is taken as the count accepted by the last U call, so written
+                    // stream.GetAcceptedCount() is taken as the count accepted by the last U call, so written
                     // advances by partial writes.
                     written = written + stream.GetAcceptedCount();
                 }
