@@ -223,7 +223,7 @@ namespace CloudStorage {
 		public override int GetPacketNumberSpace() { return -1; }
 		public override string GetTypeName() { return "Retry"; }
 		public byte[] GetToken() { return Token; }
-		public new byte[] GetTag() { return Tag; }
+		public byte[] GetTag() { return Tag; }
 		public byte[] GetSourceId() { return sourceId; }
 		protected override PacketKeys GetWriteKeys(TlsSession tls) { return null; }
 		public override void WriteProtected(PacketBuffer2 output, TlsSession tls) { throw new ApiException(-1, "A client sends no Retry packet."); }
