@@ -36,7 +36,7 @@ namespace CloudStorage {
 		/// <summary>The selected JSON value is null.</summary>
 		public bool IsSelectedNull() { return ResponseJson.Current != null && ResponseJson.Current.GetKind() == 5; }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool IsSelectedTrue() { return IsResponseTrue(); }
+		public bool IsSelectedTrue() { return IsResponseTrue(); }
 
 		/// <summary>The Authorization value of the request, set and read without the client's own token handling.</summary>
 		public void SetRawAuthorization(string value) { ((HttpRequestSender)this).SetAuthorizationValue(value); }

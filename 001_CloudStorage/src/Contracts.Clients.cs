@@ -121,7 +121,7 @@ namespace CloudStorage {
 		/// <summary>Authorizes the account (AuthorizeAsync).</summary>
 		public Task AuthorizeAccountAsync() { return AuthorizeAsync(); }
 		/// <summary>The number of children of the selected JSON node.</summary>
-		public new int GetChildCount() { return ResponseJson.GetChildCount(); }
+		public int GetChildCount() { return ResponseJson.GetChildCount(); }
 		public void ClearError() { SetPendingError(null); }
 		/// <summary>Writes a JSON property of a type: 0 a string, 1 raw JSON, 2 a string only when it is not empty.</summary>
 		public Task WriteJsonPropertyAsync(string name, string value, int type) {
@@ -147,7 +147,7 @@ namespace CloudStorage {
 		public new void SetOtherHeaders(string value) { base.SetOtherHeaders(value); }
 		public new void SetUser(string value) { base.SetUser(value); }
 		/// <summary>Starts a request: its headers, parameters and JSON body are cleared.</summary>
-		public new void StartNewRequest() {
+		public void StartNewRequest() {
 			ResetRequestState();
 			ResetJsonWriter();
 		}
@@ -168,7 +168,7 @@ namespace CloudStorage {
 		public void ResetJsonWriter() { RequestJson.Reset(); }
 		public void ResetRequest() { ResetRequestState(); }
 		/// <summary>The selected JSON value is true.</summary>
-		public new bool IsResponseTrue() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
+		public bool IsResponseTrue() { return StringUtil2.EqualsIgnoreCase(GetResponseText(), "true"); }
 		public void SelectPath(string path) { ResponseJson.SelectXPath(path); }
 		public Task<string> SendRequestBodyAsync(CommandRequest request) { return ProcessRequestAsync(request); }
 		public void SetJsonPath(string path) { SelectPath(path); }
