@@ -146,7 +146,7 @@ namespace CloudStorage {
 			events.Release();
 		}
 
-		/// <summary>Data in of which count bytes are valid (bji); the buffer may be longer when mO is set.</summary>
+		/// <summary>Data in of which count bytes are valid (validByteCount); the buffer may be longer when dataInBuffer is set.</summary>
 		internal void DeliverData(byte[] data, int count) {
 			validByteCount = count;
 			DeliverData(data);

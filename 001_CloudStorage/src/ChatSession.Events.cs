@@ -8,7 +8,7 @@ namespace CloudStorage
         private async Task OnConnectedAsync(ApiException error)
         {
             // When a current-session marker is set and differs from the one CollectionUtil.i()
-            // returns, this callback belongs to a superseded session; the error goes to bhe and no
+            // returns, this callback belongs to a superseded session; the error goes to eventPoster and no
             // state or handler is touched.
             if (this.syncContext != null && CollectionUtil.CurrentContext() != this.syncContext)
             {
@@ -17,7 +17,7 @@ namespace CloudStorage
                 return;
             }
 
-            // U is 2 only after a connect with no error, and 0 otherwise; bgs is told true exactly
+            // U is 2 only after a connect with no error, and 0 otherwise; firewallData is told true exactly
             // when U is 2.
             this.U = (error == null) ? 2 : 0;
             if (this.firewallData != null)

@@ -39,7 +39,7 @@ namespace CloudStorage {
 		/// <summary>The TLS options (bit 4: no ALPN).</summary>
 		public int SslOptions { get { return GetSslOptions(); } set { SetSslOptions(value); } }
 		/// <summary>Reads the next line (line mode) itself instead of handing it to the listener: waits for it, keeps
-		/// it as h and returns it; what follows is held until data in is accepted again (oh(true)).</summary>
+		/// it as h and returns it; what follows is held until data in is accepted again (AcceptDataAsync(true)).</summary>
 		public async Task<string> I(int timeout, string context) {
 			receiveBuffer.Clear();
 			lineWanted = true;
@@ -69,7 +69,7 @@ namespace CloudStorage {
 		/// <summary>The connection: its receive modes (yV receiving, yu byte count), a() waits for the writes, and
 		/// the queue streams send and pump through it.</summary>
 		internal ConnectionBase Connection { get { return connection; } }
-		/// <summary>Data in comes in the connection's receive buffer itself, of which bji bytes are valid.</summary>
+		/// <summary>Data in comes in the connection's receive buffer itself, of which validByteCount bytes are valid.</summary>
 		internal bool dataInBuffer;
 		/// <summary>The valid bytes of the last data in.</summary>
 		internal int validByteCount;

@@ -49,7 +49,7 @@ namespace CloudStorage {
 	}
 
 	internal partial class HttpRequestSender {
-		/// <summary>The Content-Type of the request body (as LX sets it).</summary>
+		/// <summary>The Content-Type of the request body (as SetRequestContentType sets it).</summary>
 		protected internal string GetRequestContentType() { return contentType2; }
 	}
 

@@ -255,7 +255,7 @@ namespace CloudStorage {
 				byteLimit -= count;
 				if (byteLimit == 0) limitReached = true;
 			}
-			// With mO the session takes the receive buffer itself, of which bji bytes are valid.
+			// With dataInBuffer the session takes the receive buffer itself, of which validByteCount bytes are valid.
 			owner.DeliverData(owner.dataInBuffer ? (byte[])held.Clone() : StringUtil2.CopyOf(held, 0, count), count);
 			return count;
 		}

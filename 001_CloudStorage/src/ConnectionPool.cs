@@ -7,7 +7,7 @@ namespace CloudStorage {
 	/// Stand-in for the HTTP component's internal Kerberos client (UseInternalKerberos): it keeps the
 	/// Kerberos settings (KDC hosts and ports, realm, keytab, cache, service principal, user, password) and
 	/// the config names handed to it, but a ticket is a sign-in service's answer and is not rebuilt here:
-	/// asking for one (cL) fails with error 161, so the request goes on without a Negotiate token.
+	/// asking for one (RequestTicketAsync) fails with error 161, so the request goes on without a Negotiate token.
 	/// </summary>
 	internal sealed class ConnectionPool : CharsetHolder {
 		private readonly Dictionary<string, string> settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);

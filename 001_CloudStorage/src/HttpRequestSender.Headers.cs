@@ -180,7 +180,7 @@ header.Append(String.Concat("Content-Length: ", (postData.Length + GetUploadLeng
 else
     {
 header.Append("Content-encoding: gzip\r\n");
-// With gzip the Content-Length is the compressed size, not fqk.Length plus D().
+// With gzip the Content-Length is the compressed size, not postData.Length plus GetUploadLength().
 int compressedLength = await eQ();
 header.Append(String.Concat("Content-Length: ", compressedLength.ToString(), "\r\n"));
 }

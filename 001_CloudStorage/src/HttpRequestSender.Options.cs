@@ -8,7 +8,7 @@ namespace CloudStorage
         /// <summary>
         /// Reads or sets one named advanced setting. If v.a() is true it is a read and returns the
         /// value as text; otherwise it is a write and returns "". Names not matched here go on to
-        /// the general handler qL, or to fqg for the HTTP/3 TLS names.
+        /// the general handler qL, or to Http3Session for the HTTP/3 TLS names.
         /// </summary>
         private async System.Threading.Tasks.Task<string> HttpOptionAsync(CommandRequest v)
         {
@@ -397,7 +397,7 @@ namespace CloudStorage
 					 return this.frd.ToString();
 				}
 				this.frd = v.GetInt();
-				// The chunk size is stored in frd and also pushed to fqf, so later changes must
+				// The chunk size is stored in frd and also pushed to Http2Session, so later changes must
 				// keep the two in step.
 				this.Http2Session.x(this.frd);
 				return "";
@@ -752,7 +752,7 @@ namespace CloudStorage
 			}
 			else if (v.Matches("Http3EnableQUICLogs"))
 			{
-				// This throws error 702 when fqg is null, on reads as well as writes.
+				// This throws error 702 when Http3Session is null, on reads as well as writes.
 				if (this.Http3Session == null)
 				{
 					throw new ApiException(702, "Please set HTTPVersion to 3 before using the feature.");
@@ -775,7 +775,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				// The SSLNegotiated* names go to fqg only when fpo is exactly "3.0". In every
+				// The SSLNegotiated* names go to Http3Session only when fpo is exactly "3.0". In every
 				// other case, including those names under other versions, they go to qL.
 				if (!this.fpo.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
 				{

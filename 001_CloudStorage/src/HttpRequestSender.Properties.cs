@@ -301,7 +301,7 @@ namespace CloudStorage
 			this.ProxySettings.SetUser("");
 			this.ProxySettings.SetPassword("");
 			this.ProxySettings.authorizationValue = "";
-			// acceptHeader and referer survive only when connectionPool2 exists, its cc() holds
+			// acceptHeader and referer survive only when connectionPool2 exists, its HasToken() holds
 			// and reuseSession is set.
 			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
 				this.acceptHeader = (this.referer = "");
@@ -1018,7 +1018,7 @@ namespace CloudStorage
 		public virtual void LogAt(int level, string message, string category)
 		{
 			// Levels are 1 info, 2 verbose and 3 error. A message passes only when its level is at
-			// most connectionCount, so errors appear only at log level 3.
+			// most httpLogLevel, so errors appear only at log level 3.
 			if (level > this.httpLogLevel)
 				return;
 			this.FireLog(level, message, category);

@@ -76,7 +76,7 @@ namespace CloudStorage
             fra.g(BodyBuffer, 0, BodyBuffer.Length);
             BodyBuffer = fra.a();
             BytesRead = fra.l();
-            // When mO is off and the decoded count differs from the buffer length, fra.I() is used
+            // When dataInBuffer is off and the decoded count differs from the buffer length, fra.I() is used
             // instead of fra.a().
             if (!dataInBuffer && BodyBuffer.Length != BytesRead)
             {
@@ -149,10 +149,10 @@ namespace CloudStorage
 
     public async global::System.Threading.Tasks.Task ProcessReceivedData(byte[] Buffer, bool DisposeStream)
     {
-      // With mO set, bji gives the valid byte count and the buffer may be longer than that.
+      // With dataInBuffer set, validByteCount gives the valid byte count and the buffer may be longer than that.
       int BytesRead = dataInBuffer ? validByteCount : Buffer.Length;
 
-      // When both fpo and X are "2.0", fqf handles the data entirely and none of the states below
+      // When both fpo and X are "2.0", Http2Session handles the data entirely and none of the states below
       // are used.
       if (fpo.Equals("2.0") && X.Equals("2.0"))
       {
@@ -240,7 +240,7 @@ namespace CloudStorage
               }
               if (fok != 2)
               {
-                // A read never asks for more than QP() bytes. When fok is 1 and fom is below QP(),
+                // A read never asks for more than GetMaxDeliverySize() bytes. When fok is 1 and fom is below GetMaxDeliverySize(),
                 // exactly fom bytes are requested so the read stops at the end of the body.
                 if ((fok == 1) && (fom < GetMaxDeliverySize()))
                 {

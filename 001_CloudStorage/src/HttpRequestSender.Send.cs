@@ -45,7 +45,7 @@ namespace CloudStorage
 				long uploadSize = 0L;
 				if (includeBody && HasRequestBody())
 				{
-					// Upload size is D() plus the post data length. Example: D() = 1000 and fqk of
+					// Upload size is GetUploadLength() plus the post data length. Example: GetUploadLength() = 1000 and postData of
 					// 24 bytes gives 1024.
 					uploadSize = GetUploadLength() + postData.Length;
 				}
@@ -69,7 +69,7 @@ namespace CloudStorage
 					WriteDebug(headerText, "RequestHeaders");
 				}
 
-				// A chunked upload from ggq counts as uploading even when no size is known.
+				// A chunked upload from uploadStream counts as uploading even when no size is known.
 				uploading = uploadSize > 0L || (fos && uploadStream != null);
 				// The last argument marks the header frame as ending the request only when no body
 				// follows.
@@ -91,7 +91,7 @@ namespace CloudStorage
 						await Http3Session.M(requestId, uploadStream, ((ChatSession)this).AutoCloseStreams);
 						if (((ChatSession)this).AutoCloseStreams)
 						{
-							// ggq is dropped only when X says the stream was handed over for
+							// uploadStream is dropped only when AutoCloseStreams says the stream was handed over for
 							// disposal, so a stream that is kept can be reused.
 							uploadStream = null;
 						}
@@ -210,7 +210,7 @@ namespace CloudStorage
 			{
 				WriteVerbose("Sending Body", "Info");
 				int count = 0;
-				// The buffer is sized by fqf.C(), so no write exceeds what fqf accepts at once.
+				// The buffer is sized by Http2Session.C(), so no write exceeds what Http2Session accepts at once.
 				byte[] buffer = new byte[Http2Session.C()];
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{

@@ -269,7 +269,7 @@ internal partial class HttpRequestSender : FormUploader
                 }
                 finally
                 {
-                    // Masking with ~4 clears only that one flag and leaves the other bits of aws
+                    // Masking with ~4 clears only that one flag and leaves the other bits of SslOptions
                     // unchanged.
                     owner.SslOptions = owner.SslOptions & ~4;
                 }
@@ -402,7 +402,7 @@ internal partial class HttpRequestSender : FormUploader
             }
             finally
             {
-                // The end event runs in a finally block so it still fires when mO or the cleanup
+                // The end event runs in a finally block so it still fires when dataInBuffer or the cleanup
                 // after it throws.
                 if ((uploadPending && owner.fpe.Length == 0) || owner.fou) owner.FireEndTransfer(0);
             }
@@ -430,7 +430,7 @@ internal partial class HttpRequestSender : FormUploader
         {
             try
             {
-                // Only the exact version string "3.0" takes the fqg path; every other version goes
+                // Only the exact version string "3.0" takes the Http3Session path; every other version goes
                 // through iz.
                 if (owner.fpo.Equals("3.0"))
                 {

@@ -4,7 +4,7 @@ namespace CloudStorage {
 	/// <summary>
 	/// The HTTP proxy settings of the async family: server, port, credentials, authorization scheme
 	/// (0 Basic, 1 Digest, 2 Proprietary, 3 None, 4 NTLM, 5 Negotiate) and SSL mode (0 automatic, 1 always,
-	/// 2 never, 3 tunnel); k holds a ready Proxy-Authorization value.
+	/// 2 never, 3 tunnel); authorizationValue holds a ready Proxy-Authorization value.
 	/// </summary>
 	internal sealed partial class ProxyData {
 		private static readonly string[] SchemeNames = { "Basic", "Digest", "Proprietary", "None", "NTLM", "Negotiate" };

@@ -1,7 +1,7 @@
 using System;
 
 namespace CloudStorage {
-	/// <summary>A TLS session that can be resumed: its id (H), master secret (q), version, suite and host.</summary>
+	/// <summary>A TLS session that can be resumed: its id (GetId), master secret (GetMasterSecret), version, suite and host.</summary>
 	internal class SessionState {
 		public byte[] Id = Constants.NoBytes, MasterSecret;
 		public short Version;
