@@ -18,7 +18,7 @@ namespace CloudStorage {
 		private new void U(string value) { nameCursor.Set(value); }
 		private new string o() { return nameCursor.GetText(); }
 		private string ph() { return nameCursor.GetText(); }
-		private new ObjectList2 K() { return GetFiles(); }
+		private ObjectList2 K() { return GetFiles(); }
 		private Task pA(string bucketId) { return GetPartUploadUrlAsync(bucketId); }
 		private Task pI(string bucketId) { return SendRequestAsync(bucketId); }
 		private new Task<string> t(string bucketName, string bucketType) { return GetUploadUrlAsync(bucketName, bucketType); }

@@ -40,7 +40,7 @@ namespace CloudStorage {
     public new ObjectList2 W() { return GetShareItems(); }
     public new ObjectList2 U() { return GetEntityList(); }
     public new ObjectList2 I() { return GetLinkList(); }
-    public new ObjectList2 K() { return GetItemList(); }
+    public ObjectList2 K() { return GetItemList(); }
     /// <summary>OAuth, Proxy.</summary>
     public OAuthConfig pJ() { return GetConnectionInfo(); }
     public new ProxyData eo() { return GetProxyInfo(); }
