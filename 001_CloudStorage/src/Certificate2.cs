@@ -542,7 +542,7 @@ namespace CloudStorage {
 				altNames.Parse(value);
 				for (int index = 0; index < altNames.Count(); index++)
 				{
-					GeneralName name = (GeneralName)altNames.At(index);
+					GeneralName name = altNames.At(index);
 					if ((object)name.Text != null)
 					{
 						if (names.Length > 0)

@@ -1322,7 +1322,7 @@ internal sealed class CertificateManager: CharsetHolder {
 
 								if (store == null) {
 									store = new SystemCertStore();
-									store.OpenStore(6, StringUtil2.GetBytes(path), (string)null);
+									store.OpenStore(6, StringUtil2.GetBytes(path), null);
 									KeyCacheEntry entry = new KeyCacheEntry();
 									entry.Store = store;
 									entry.Timestamp = fileInfo.I();

@@ -159,7 +159,7 @@ namespace CloudStorage {
 			key = cipherKey ?? Constants.NoBytes; macKey = mac ?? Constants.NoBytes; salt = implicitIv ?? Constants.NoBytes;
 			if (entry.Aead) { if (key.Length > 0) gcm = new GcmCipher(key); return; }
 			if (key.Length == 0) return;
-			SymmetricAlgorithm alg = entry.Cipher == "3DES" ? (SymmetricAlgorithm)TripleDES.Create() : new AesCipher();
+			SymmetricAlgorithm alg = entry.Cipher == "3DES" ? TripleDES.Create() : new AesCipher();
 			alg.Mode = CipherMode.CBC;
 			alg.Padding = PaddingMode.None;
 			transform = encrypting ? alg.CreateEncryptor(key, iv) : alg.CreateDecryptor(key, iv);

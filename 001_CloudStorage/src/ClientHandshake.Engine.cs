@@ -78,7 +78,7 @@ namespace CloudStorage {
 			/// <summary>Writes a record to the connection.</summary>
 			public Task d(byte[] data, int offset, int length, int recordType, int plainLength) { return sink.d(data, offset, length, recordType, plainLength); }
 			/// <summary>Waits for the handshake under way.</summary>
-			public Task GB() { TaskCompletionSource<bool> pending = owner.bwc; return pending == null ? Task.FromResult(true) : (Task)pending.Task; }
+			public Task GB() { TaskCompletionSource<bool> pending = owner.bwc; return pending == null ? Task.FromResult(true) : pending.Task; }
 		}
 
 		// ---- logging, events, configuration ----

@@ -197,7 +197,7 @@ namespace CloudStorage {
             // For suite kinds 13 and 14, the key from Certificate is handed to the exchange before
             // the secret is computed.
             if (SecurityContext.iir.J.GetKeyExchangeKind() == 14 || SecurityContext.iir.J.GetKeyExchangeKind() == 13) {
-                ServerKey serverKey = (ServerKey) ChainValidator.EcKeyOf(Certificate);
+                ServerKey serverKey = ChainValidator.EcKeyOf(Certificate);
                 ((IKeyExchange) (object) (SecurityContext.j)).n(serverKey);
             }
             preMasterSecret = SecurityContext.j.uQ();

@@ -294,7 +294,7 @@ namespace CloudStorage {
 		async System.Threading.Tasks.Task AlertHandlingStateMachine(ByteReader input) {
 			byte level = input.ReadUInt8();
 			byte description = input.ReadUInt8();
-			string alertName = HostNameMatcher.AlertName((int)description, this.bvp);
+			string alertName = HostNameMatcher.AlertName(description, this.bvp);
 			if (this.bvp && description == 1) {
 				this.jT(input);
 			}

@@ -18,7 +18,7 @@ namespace CloudStorage {
 			// Reserves 13 bytes ahead of the payload for the fields written before it.
 			ByteReader record = new ByteReader(13 + length);
 			record.WriteUInt64(sequence);
-			record.WriteByte((byte)(contentType));
+			record.WriteByte(contentType);
 			record.WriteInt16(PreviousContext.Version);
 			record.WriteUInt16(length);
 			record.Write(data, offset, length);
@@ -36,7 +36,7 @@ namespace CloudStorage {
 			input.Write(secret);
 			input.Write(innerPad);
 			input.WriteUInt64(sequence);
-			input.WriteByte((byte)(contentType));
+			input.WriteByte(contentType);
 			input.WriteUInt16(length);
 			input.Write(data, offset, length);
 			string hashName = suite.GetMacHash();
@@ -282,7 +282,7 @@ namespace CloudStorage {
 			for (int index = 0; index < data.Length; index++) {
 				// Each byte prints as two hex digits and a space; bytes below 32 or above 126 show
 				// as '.' in the text column, and a row is flushed every 16 bytes.
-				text += hexDigits[(((int)(((byte)(data[index])))&(240))) >> 4].ToString() + hexDigits[data[index] & 15].ToString() + " ";
+				text += hexDigits[((data[index] & (240))) >> 4].ToString() + hexDigits[data[index] & 15].ToString() + " ";
 				if (data[index] < 32 || data[index] > 126) {
 					ascii += ".";
 				} else {

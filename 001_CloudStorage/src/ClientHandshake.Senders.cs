@@ -32,7 +32,7 @@ namespace CloudStorage {
 						RecordVersion = Owner.bun != null ? Owner.bun.Version : Owner.bum.Version;
 						// Content type 21 is the TLS alert record type. The alert is written as a
 						// raw record, not wrapped as a handshake message.
-						awaiter = Owner.x((byte)21, RecordVersion, Message).GetAwaiter();
+						awaiter = Owner.x(21, RecordVersion, Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
 							Awaiter = awaiter;
@@ -531,7 +531,7 @@ namespace CloudStorage {
 					if (state != 0) {
 						Message = new ByteReader();
 						Message.WriteUInt8(1);
-						awaiter = this.Owner.x((byte)20, this.Owner.bun.Version, this.Message).GetAwaiter();
+						awaiter = this.Owner.x(20, this.Owner.bun.Version, this.Message).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							state = this.State = 0;
 							Awaiter = awaiter;

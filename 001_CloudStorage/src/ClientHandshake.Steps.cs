@@ -238,7 +238,7 @@ namespace CloudStorage
             bun = Cd();
             ByteReader writer = new ByteReader();
             writer.WriteUInt16(0);
-            writer.WriteByte((byte)1);
+            writer.WriteByte(1);
             bun.OfferedVersion = CO();
             writer.WriteInt16(bun.OfferedVersion);
             ReportSslStatus(Cf());

@@ -79,7 +79,7 @@ namespace CloudStorage
             // The pending record is taken and the field cleared before writing, so a later call
             // does not write it a second time.
             this.PendingRecord = this.Owner.buy;
-            this.Owner.buy = (ByteReader) null;
+            this.Owner.buy = null;
             awaiter = this.Owner.jK(this.PendingRecord).GetAwaiter();
             if (!awaiter.IsCompleted)
             {
@@ -101,12 +101,12 @@ namespace CloudStorage
         catch (Exception ex)
         {
           this.State = -2;
-          this.PendingRecord = (ByteReader) null;
+          this.PendingRecord = null;
           this.Builder.SetException(ex);
           return;
         }
         this.State = -2;
-        this.PendingRecord = (ByteReader) null;
+        this.PendingRecord = null;
         this.Builder.SetResult();
       }
 
@@ -174,7 +174,7 @@ namespace CloudStorage
               }
               // Every fragment is sent with record type 23 regardless of ContentType; ContentType
               // only controls what is passed to bwb afterwards.
-              awaiter = this.Owner.J((byte) 23, this.Owner.bum.Version, this.Data, this.Offset, this.ChunkSize).GetAwaiter();
+              awaiter = this.Owner.J(23, this.Owner.bum.Version, this.Data, this.Offset, this.ChunkSize).GetAwaiter();
               if (!awaiter.IsCompleted)
               {
                 this.State = num = 1;
@@ -197,10 +197,10 @@ namespace CloudStorage
             {
               this.Chunk = StringUtil2.Copy(this.Data, this.Offset, this.ChunkSize);
               this.Owner.bwb.yR(this.Chunk);
-              this.Chunk = (byte[]) null;
+              this.Chunk = null;
             }
             else if (this.ContentType == 3 && this.Owner.bwb != null)
-              this.Owner.bwb.yR((byte[]) null);
+              this.Owner.bwb.yR(null);
             this.Offset += this.ChunkSize;
             this.Remaining -= this.ChunkSize;
           }
@@ -319,7 +319,7 @@ namespace CloudStorage
           {
             // When bvp is set the header version is always 771, overriding the caller's value.
             if (this.Owner.bvp)
-              this.ProtocolVersion = (short) 771;
+              this.ProtocolVersion = 771;
             this.Record = this.Owner.f(this.ContentType, this.ProtocolVersion);
             this.Record.WriteUInt16(this.Length);
             this.Record.Write(this.Data, this.Offset, this.Length);
@@ -372,12 +372,12 @@ namespace CloudStorage
         catch (Exception ex)
         {
           this.State = -2;
-          this.Record = (ByteReader) null;
+          this.Record = null;
           this.Builder.SetException(ex);
           return;
         }
         this.State = -2;
-        this.Record = (ByteReader) null;
+        this.Record = null;
         this.Builder.SetResult();
       }
 
@@ -407,7 +407,7 @@ namespace CloudStorage
             // and sent under record type 22 with bun's version.
             this.Owner.jd(this.FinishedRecord);
             this.Owner.bup.Write(this.FinishedRecord.GetArray());
-            awaiter = this.Owner.x((byte) 22, this.Owner.bun.Version, this.FinishedRecord).GetAwaiter();
+            awaiter = this.Owner.x(22, this.Owner.bun.Version, this.FinishedRecord).GetAwaiter();
             if (!awaiter.IsCompleted)
             {
               this.State = num = 0;
@@ -538,7 +538,7 @@ namespace CloudStorage
             // The outer type is overwritten only after InnerContentType has captured the original,
             // so the inner byte keeps the real type.
             if (this.Owner.bvp)
-              this.ContentType = (byte) 23;
+              this.ContentType = 23;
             this.Length = this.Input.ReadInt16();
             this.PlaintextBuffer = new ByteReader();
             this.BlockSize = this.Owner.bum.c.J.GetIvLength();
@@ -548,14 +548,14 @@ namespace CloudStorage
               this.Owner.cQ("AEAD plainText", this.Payload);
               this.PaddingLength = 0;
               this.PaddedPayload = new byte[this.Payload.Length + 1 + this.PaddingLength];
-              Array.Copy((Array) this.Payload, 0, (Array) this.PaddedPayload, 0, this.Payload.Length);
+              Array.Copy(Payload, 0, PaddedPayload, 0, this.Payload.Length);
               this.PaddedPayload[this.Payload.Length] = this.InnerContentType;
               this.PaddingIndex = 0;
               while (this.PaddingIndex < this.PaddingLength)
-                this.PaddedPayload[this.Payload.Length + this.PaddingIndex++ + 1] = (byte) 0;
+                this.PaddedPayload[this.Payload.Length + this.PaddingIndex++ + 1] = 0;
               this.Payload = this.PaddedPayload;
               this.Owner.cQ("AEAD plainTextWithPadding", this.PaddedPayload);
-              this.PaddedPayload = (byte[]) null;
+              this.PaddedPayload = null;
             }
             this.OutputRecord = this.Owner.f(this.ContentType, this.ProtocolVersion);
             if (this.Owner.bum.c.J.IsAead())
@@ -573,7 +573,7 @@ namespace CloudStorage
                 this.AdditionalDataBuffer.WriteByte(this.ContentType);
                 this.AdditionalDataBuffer.WriteInt16(this.ProtocolVersion);
                 this.AdditionalDataBuffer.WriteUInt16(this.Payload.Length + this.Owner.bum.c.J.GetTagLength());
-                this.Iv = (byte[]) null;
+                this.Iv = null;
               }
               else
               {
@@ -586,7 +586,7 @@ namespace CloudStorage
               }
               // The nonce and additional data must be set on the cipher before Encrypt() encrypts, since
               // that call uses them.
-              this.Owner.bum.c.J.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), (byte[]) null);
+              this.Owner.bum.c.J.SetAeadInputs(this.NonceBuffer.ToArray(), this.AdditionalDataBuffer.ToArray(), null);
               if (this.Owner.bvj)
               {
                 this.Owner.cQ("AEAD encrypt Nonce", this.NonceBuffer.ToArray());
@@ -618,9 +618,9 @@ namespace CloudStorage
                 return;
               }
               awaiter.GetResult();
-              this.NonceBuffer = (ByteReader) null;
-              this.AdditionalDataBuffer = (ByteReader) null;
-              this.EncryptedPayload = (byte[]) null;
+              this.NonceBuffer = null;
+              this.AdditionalDataBuffer = null;
+              this.EncryptedPayload = null;
             }
             else
             {
@@ -631,7 +631,7 @@ namespace CloudStorage
               {
                 this.Padding = HashFactory.mm(this.BlockSize);
                 this.PlaintextBuffer.Write(this.Padding);
-                this.Padding = (byte[]) null;
+                this.Padding = null;
               }
               this.PlaintextBuffer.Write(this.Payload);
               this.MacSequence = this.Owner.bum.c.S();
@@ -679,8 +679,8 @@ namespace CloudStorage
                 return;
               }
               awaiter.GetResult();
-              this.PlainBlock = (byte[]) null;
-              this.EncryptedBlock = (byte[]) null;
+              this.PlainBlock = null;
+              this.EncryptedBlock = null;
             }
           }
           else
@@ -691,14 +691,14 @@ namespace CloudStorage
             awaiter.GetResult();
             if (num == 0)
             {
-              this.NonceBuffer = (ByteReader) null;
-              this.AdditionalDataBuffer = (ByteReader) null;
-              this.EncryptedPayload = (byte[]) null;
+              this.NonceBuffer = null;
+              this.AdditionalDataBuffer = null;
+              this.EncryptedPayload = null;
             }
             else
             {
-              this.PlainBlock = (byte[]) null;
-              this.EncryptedBlock = (byte[]) null;
+              this.PlainBlock = null;
+              this.EncryptedBlock = null;
             }
           }
           // Reached on both the direct path and after resuming from either await; OutputRecord
@@ -709,16 +709,16 @@ namespace CloudStorage
         catch (Exception ex)
         {
           this.State = -2;
-          this.PlaintextBuffer = (ByteReader) null;
-          this.Payload = (byte[]) null;
-          this.OutputRecord = (ByteReader) null;
+          this.PlaintextBuffer = null;
+          this.Payload = null;
+          this.OutputRecord = null;
           this.Builder.SetException(ex);
           return;
         }
         this.State = -2;
-        this.PlaintextBuffer = (ByteReader) null;
-        this.Payload = (byte[]) null;
-        this.OutputRecord = (ByteReader) null;
+        this.PlaintextBuffer = null;
+        this.Payload = null;
+        this.OutputRecord = null;
         this.Builder.SetResult();
       }
 
@@ -779,12 +779,12 @@ namespace CloudStorage
         catch (Exception ex)
         {
           this.State = -2;
-          this.Payload = (byte[]) null;
+          this.Payload = null;
           this.Builder.SetException(ex);
           return;
         }
         this.State = -2;
-        this.Payload = (byte[]) null;
+        this.Payload = null;
         this.Builder.SetResult();
       }
 
@@ -833,7 +833,7 @@ namespace CloudStorage
           {
             // Each extension header is 2 bytes of type and 2 of length, so Offset grows by 4 plus
             // the body length; the loop ends when it reaches the list length read first.
-            this.ExtensionType = this.Reader.ReadInt16() & (int) ushort.MaxValue;
+            this.ExtensionType = this.Reader.ReadInt16() & ushort.MaxValue;
             this.Length = this.Reader.ReadInt16();
             this.Offset += 4 + this.Length;
             this.Step = this.ExtensionType;
@@ -845,7 +845,7 @@ namespace CloudStorage
                 break;
               case 1:
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_MAX_FRAGMENT_LENGTH").GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: EXT_MAX_FRAGMENT_LENGTH").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 0;
@@ -863,7 +863,7 @@ namespace CloudStorage
                 // differs from the declared length, an alert is raised.
                 if (this.Parsed != this.Length)
                 {
-                  awaiter = this.Owner.c((byte) 50, "Invalid EXT_SUPPORTED_GROUPS size.").GetAwaiter();
+                  awaiter = this.Owner.c(50, "Invalid EXT_SUPPORTED_GROUPS size.").GetAwaiter();
                   if (!awaiter.IsCompleted)
                   {
                     this.State = num = 1;
@@ -877,7 +877,7 @@ namespace CloudStorage
                 break;
               case 14:
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_USE_SRTP").GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: EXT_USE_SRTP").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 2;
@@ -890,7 +890,7 @@ namespace CloudStorage
                 break;
               case 15:
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_HEARTBEAT").GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: EXT_HEARTBEAT").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 3;
@@ -910,7 +910,7 @@ namespace CloudStorage
                 this.Owner.bvf = "";
                 while (this.Cursor < this.Length)
                 {
-                  this.NameLength = (int) this.Reader.ReadUInt8() & (int) byte.MaxValue;
+                  this.NameLength = this.Reader.ReadUInt8() & byte.MaxValue;
                   if (this.NameLength > 0 && this.Owner.bvf.Length > 0)
                     this.Owner.bvf += ",";
                   if (this.NameLength > 0)
@@ -920,7 +920,7 @@ namespace CloudStorage
                 break;
               case 19:
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_CLIENT_CERTIFICATE_TYPE").GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: EXT_CLIENT_CERTIFICATE_TYPE").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 4;
@@ -933,7 +933,7 @@ namespace CloudStorage
                 break;
               case 42:
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: EXT_EARLY_DATA").GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: EXT_EARLY_DATA").GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 5;
@@ -952,7 +952,7 @@ namespace CloudStorage
                 // Any other extension type is skipped and answered with alert 47 naming the
                 // numeric type.
                 this.Reader.Skip(this.Length);
-                awaiter = this.Owner.c((byte) 47, "Unsupported extension: " + this.ExtensionType.ToString()).GetAwaiter();
+                awaiter = this.Owner.c(47, "Unsupported extension: " + this.ExtensionType.ToString()).GetAwaiter();
                 if (!awaiter.IsCompleted)
                 {
                   this.State = num = 6;
@@ -966,7 +966,7 @@ namespace CloudStorage
             }
           }
           // buo is set only after every extension has been handled without an exception.
-          this.Owner.buo = (short) 31;
+          this.Owner.buo = 31;
           // The result counts the 2-byte list length prefix along with all extensions read; an
           // empty list returns 2.
           result = this.Offset + 2;

@@ -114,11 +114,11 @@ namespace CloudStorage {
 		/// <summary>The TLS events go to the owner when it listens for them.</summary>
 		public virtual void FireSSLServerAuthentication(byte[] certEncoded, string certSubject, string certIssuer, string status, bool[] accept) {
 			IBlobEvents sink = ownerArg as IBlobEvents;
-			if (sink != null && sink != (object)this) sink.FireSSLServerAuthentication(certEncoded, certSubject, certIssuer, status, accept);
+			if (sink != null && sink != this) sink.FireSSLServerAuthentication(certEncoded, certSubject, certIssuer, status, accept);
 		}
 		public virtual void FireSSLStatus(string message) {
 			IBlobEvents sink = ownerArg as IBlobEvents;
-			if (sink != null && sink != (object)this) sink.FireSSLStatus(message);
+			if (sink != null && sink != this) sink.FireSSLStatus(message);
 		}
 	}
 

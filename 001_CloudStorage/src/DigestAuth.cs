@@ -111,7 +111,7 @@ namespace CloudStorage {
 		}
 
 		private static string Hash(string name, byte[] data) {
-			using (HashAlgorithm hash = name == "SHA256" ? (HashAlgorithm)SHA256.Create() : MD5.Create()) {
+			using (HashAlgorithm hash = name == "SHA256" ? SHA256.Create() : MD5.Create()) {
 				StringBuilder hex = new StringBuilder();
 				foreach (byte b in hash.ComputeHash(data)) hex.Append(b.ToString("x2"));
 				return hex.ToString();

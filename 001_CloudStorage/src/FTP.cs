@@ -106,7 +106,7 @@ namespace CloudStorage {
               // uQ() holds, r when uE() holds, and otherwise q when vm() is 1 or SHA-1 when it is
               // not.
               if(Owner.bun.IsSsl3()) {
-                ToVerify=Owner.R((byte[])null,Owner.bun.MasterSecret,HandshakeMessages);
+                ToVerify=Owner.R(null, Owner.bun.MasterSecret,HandshakeMessages);
               }else {
                 if(Owner.bun.IsTls13()) {
                   ToVerify=Owner.bun.BuildCertificateVerifyContent(HandshakeMessages,true);
@@ -179,7 +179,7 @@ namespace CloudStorage {
               // form one bundle; an empty list gives an empty bundle.
               for(this.Index=0;this.Index<this.Certificates.Count;this.Index++) {
                 if(CertificatePem.Length>0) {CertificatePem+="\r\n";}
-                ParsedCertificates.Add((object)StringUtil2.GetString(StringUtil2.DerToPem((byte[])this.Certificates[this.Index],"CERTIFICATE")));
+                ParsedCertificates.Add(StringUtil2.GetString(StringUtil2.DerToPem((byte[])this.Certificates[this.Index], "CERTIFICATE")));
                 CertificatePem+=(string)ParsedCertificates[this.Index];
               }
               CheckRevocation=Owner.bvo.Checks();
@@ -215,7 +215,7 @@ namespace CloudStorage {
             // Any result other than iie is reported as an error. It does not throw here, because g
             // or m below makes the final accept or reject decision.
             if(!(ResultCode==HostNameMatcher.ChainOk)) {
-              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.FormatHex((long)ResultCode,4,true)," ",this.Messages[0]});
+              ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.FormatHex(ResultCode, 4,true)," ",this.Messages[0]});
               Owner.ReportSslStatus(ErrorMessage);
               Owner.RaiseAlert(280,ErrorMessage);
               ErrorMessage=null;
@@ -382,12 +382,12 @@ namespace CloudStorage {
     public void Dispose() {
       Dispose(true);
       // After an explicit dispose the finalizer is no longer needed, so it is suppressed.
-      System.GC.SuppressFinalize((object)this);
+      System.GC.SuppressFinalize(this);
     }
     private void Dispose(bool disposing) {
       // Releases the OS credentials handle once; later calls and the finalizer only set the flag,
       // because the handle is nulled in the finally block even when the free call throws.
-      if(!disposed&&(object)this.handle!=null) {
+      if(!disposed&& handle != null) {
         try {
           try {
             // Any exception from freeing is swallowed so that Dispose never throws, including from
@@ -408,7 +408,7 @@ namespace CloudStorage {
       if(obj==null||!(obj is CredentialsHandle))return false;
       else {
         CredentialsHandle other=obj as CredentialsHandle;
-        if((object)this.handle==null||(object)other.GetHandle()==null)return false;
+        if(handle == null || other.GetHandle() == null)return false;
         else return this.handle.dwLower==other.GetHandle().dwLower&&this.handle.dwUpper==other.GetHandle().dwUpper;
       }
     }

@@ -202,7 +202,7 @@ namespace CloudStorage {
 
         public async Task WriteBytes(byte[] c, int d, int i, int k) {
             if (timeoutSeconds > 0) timeoutDeadline = MonotonicClock.NowMilliseconds() + timeoutSeconds * 1000;
-			await((ChatSession)piIsoTransport).J(c, d, i, k);
+			await piIsoTransport.J(c, d, i, k);
         }
 
         public async Task ForwardRequest(int c, object d) {

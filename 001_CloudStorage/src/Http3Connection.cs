@@ -70,7 +70,7 @@ namespace CloudStorage
 
         public string GetConnectionInfo()
         {
-            return ((DatagramSocketControl) gbs).GetRemoteHost();
+            return gbs.GetRemoteHost();
         }
 
         public bool IsConnected()
@@ -98,8 +98,8 @@ namespace CloudStorage
         public async Task OpenConnectionAsync()
         {
             ResetStreams();
-            await ((CharsetHolder) gbs).J("ConnectionTimeout=" + ((ChatSession) sender).n());
-            gbs.asv = ((IConnectionSettings) sender).o();
+            await gbs.J("ConnectionTimeout=" + ((ChatSession) sender).n());
+            gbs.asv = sender.o();
             await gbs.r(sender.ta(), sender.ti());
             ourControlStreamId = gbs.I();
             var frames = new ObjectList2();
@@ -269,9 +269,9 @@ namespace CloudStorage
         public void CreateTransport()
         {
             gbs = new QuicConnection(this, sender.E());
-            AsyncHelper.p<string>(((CharsetHolder) gbs).J("KeepAlive=true"));
+            AsyncHelper.p<string>(gbs.J("KeepAlive=true"));
             gbs.p("h3");
-            AsyncHelper.p<string>(((CharsetHolder) gbs).J("MaxCloseDelay=0"));
+            AsyncHelper.p<string>(gbs.J("MaxCloseDelay=0"));
             ResetStreams();
         }
 
@@ -453,7 +453,7 @@ namespace CloudStorage
                 if (streamId == this.peerEncoderStreamId)
                 {
                     var decoderInstructions = new PacketBuffer2();
-                    qpack.C(buffer, (ByteReader) decoderInstructions);
+                    qpack.C(buffer, decoderInstructions);
                     if (decoderInstructions.GetLength() > 0)
                     {
                         // Acknowledgements produced by decoding the peer's encoder instructions go
@@ -519,7 +519,7 @@ namespace CloudStorage
                 var decoderInstructions = new PacketBuffer2();
                 // Header blocks are decoded with this stream's ID, so the QPACK context can track
                 // references per request stream.
-                qpack.C(((HeadersFrame) frame).v(), headers, streamId, (ByteReader) decoderInstructions);
+                qpack.C(((HeadersFrame) frame).v(), headers, streamId, decoderInstructions);
                 if (decoderInstructions.GetLength() > 0)
                 {
                     await gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);
@@ -560,7 +560,7 @@ namespace CloudStorage
                 // the previous ones.
                 this.pushHeaders.Clear();
                 var decoderInstructions = new PacketBuffer2();
-                qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, (ByteReader) decoderInstructions);
+                qpack.C(((PushPromiseFrame) frame).b(), this.pushHeaders, streamId, decoderInstructions);
                 if (decoderInstructions.GetLength() > 0)
                 {
                     await this.gbs.e(this.ourDecoderStreamId, decoderInstructions.ToArray(), 0, decoderInstructions.GetLength(), false);

@@ -563,7 +563,7 @@ namespace CloudStorage
 					return;
 				}
 				packetNumbers = new SendManager(this);
-				connectionIds.SetRemoteId(((LongHeaderPacket)retry).GetSourceConnectionId());
+				connectionIds.SetRemoteId(retry.GetSourceConnectionId());
 				var token = retry.GetToken();
 				var tag = retry.GetTag();
 				var originalId = connectionIds.GetOriginalId();
@@ -1452,9 +1452,9 @@ namespace CloudStorage
 		{
 			InitialPacket packet = new InitialPacket();
 			packet.SetVersion(sendSequence);
-			((LongHeaderPacket)packet).SetSourceConnectionId(connectionIds.GetLocalId());
+			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-			((QuicPacket)packet).SetPacketNumber(packetNumbers.totalSent++);
+			packet.SetPacketNumber(packetNumbers.totalSent++);
 			packet.SetRetryVersion(version);
 			for (int i = 0; i < frames.Count; i++)
 			{
@@ -1477,7 +1477,7 @@ namespace CloudStorage
 			packet.SetVersion(sendSequence);
 			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-			((QuicPacket)packet).SetPacketNumber(packetNumbers.totalAcked++);
+			packet.SetPacketNumber(packetNumbers.totalAcked++);
 			packet.SetSourceConnectionId(connectionIds.GetLocalId());
 			packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
 			for (int i = 0; i < frames.Count; i++)
@@ -1732,8 +1732,8 @@ namespace CloudStorage
 			// Local limits govern streams the peer opens, and the peer's limits govern streams
 			// opened here.
 			streams.SetLocalBidiLimit(localParams.MaxStreamsBidi);
-			streams.SetLocalUniLimit((long)localParams.MaxStreamsUni);
-			streams.SetPeerBidiLimit((long)peerParams.MaxStreamsBidi);
+			streams.SetLocalUniLimit(localParams.MaxStreamsUni);
+			streams.SetPeerBidiLimit(peerParams.MaxStreamsBidi);
 			streams.SetPeerUniLimit(peerParams.MaxStreamsUni);
 		}
 
@@ -1774,7 +1774,7 @@ namespace CloudStorage
 						try
 						{
 							await ProcessPacketAsync((byte[])pendingHandshakePackets[index], GetRemoteAddressString(), GetRemotePort());
-							((CharsetHolder)this).v();
+							this.v();
 						}
 						catch (Exception ex)
 						{
@@ -1795,7 +1795,7 @@ namespace CloudStorage
 						try
 						{
 							await ProcessPacketAsync((byte[])pendingAppPackets[index], GetRemoteAddressString(), GetRemotePort());
-							((CharsetHolder)this).v();
+							this.v();
 						}
 						catch (Exception ex)
 						{

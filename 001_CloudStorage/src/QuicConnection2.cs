@@ -401,12 +401,12 @@ namespace CloudStorage
                         long deadline = ArrayUtil.NowMilliseconds() + 60000;
                         if (connectionTimeoutSeconds > 0)
                             deadline = ArrayUtil.NowMilliseconds() + connectionTimeoutSeconds * 1000;
-                        else if (((ITimeoutSettings)this).C() > 0)
-                            deadline = ArrayUtil.NowMilliseconds() + ((ITimeoutSettings)this).C() * 1000;
+                        else if (this.C() > 0)
+                            deadline = ArrayUtil.NowMilliseconds() + this.C() * 1000;
                         state = 1;
                         // The sender thread is started only when the base lifecycle check reports
                         // false.
-                        if (!((ConnectionLifecycle)this).a())
+                        if (!this.a())
                         {
                             this.C(true);
                             this.StartSenderThread();
@@ -430,7 +430,7 @@ namespace CloudStorage
                         // Non-blocking writes are used for inline sends or when no timeout is
                         // configured. Otherwise the write loops until the stream accepts all
                         // bytes.
-                        if (sendingInline || !(((ITimeoutSettings)this).C() > 0))
+                        if (sendingInline || !(this.C() > 0))
                         {
                             this.WriteStream(sendStream, pendingData, pendingOffset, pendingLength, pendingFin);
                         }
@@ -521,7 +521,7 @@ namespace CloudStorage
                 this.StopSenderThread();
                 if (local)
                 {
-                    this.SendPacket((QuicPacket)BuildSingleFrameAppPacket(closeFrame));
+                    this.SendPacket(BuildSingleFrameAppPacket(closeFrame));
                     state = 5;
                 }
                 else
@@ -611,7 +611,7 @@ namespace CloudStorage
                 // A Retry restarts ack tracking with a fresh tracker, which resets packet
                 // numbering for the new attempt.
                 ackTracker = new SendManager(this);
-                connectionIds.SetRemoteId(((LongHeaderPacket)retry).GetSourceConnectionId());
+                connectionIds.SetRemoteId(retry.GetSourceConnectionId());
 
                 byte[] retryToken = retry.GetToken();
                 byte[] integrityTag = retry.GetTag();
@@ -1175,7 +1175,7 @@ namespace CloudStorage
             OneRttPacket packet = BuildNextAppPacket();
             if (packet == null)
                 return false;
-            SendPacket((QuicPacket)packet);
+            SendPacket(packet);
             return true;
         }
         private OneRttPacket BuildNextAppPacket()
@@ -1544,7 +1544,7 @@ namespace CloudStorage
             packet.SetVersion(initialPacketNumber);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-            ((QuicPacket)packet).SetPacketNumber(ackTracker.totalSent++);
+            packet.SetPacketNumber(ackTracker.totalSent++);
             packet.SetRetryVersion(version);
             for (int index = 0; index < frames.Count; index++)
             {
@@ -1566,7 +1566,7 @@ namespace CloudStorage
             packet.SetVersion(initialPacketNumber);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
-            ((QuicPacket)packet).SetPacketNumber(ackTracker.totalAcked++);
+            packet.SetPacketNumber(ackTracker.totalAcked++);
             packet.SetSourceConnectionId(connectionIds.GetLocalId());
             packet.SetDestinationConnectionId(connectionIds.GetRemoteId());
             for (int index = 0; index < frames.Count; index++)
@@ -1863,7 +1863,7 @@ namespace CloudStorage
                             // Replays queued datagrams with the stored remote host and port. A
                             // failing packet is reported, and the remaining ones are still tried.
                             ProcessDatagram((byte[])queuedHandshakePackets[index], ja(), jB());
-                            ((StringUtil)this).S();
+                            this.S();
                         }
                         catch (System.Exception error)
                         {
@@ -1885,7 +1885,7 @@ namespace CloudStorage
                         try
                         {
                             ProcessDatagram((byte[])queuedAppPackets[index], ja(), jB());
-                            ((StringUtil)this).S();
+                            this.S();
                         }
                         catch (System.Exception error)
                         {

@@ -28,7 +28,7 @@ namespace CloudStorage
 		{
 			long u = c.GetPacketNumber();
 			SentPacketInfo p1 = new SentPacketInfo(c, MonotonicClock.NowMilliseconds());
-			this.SentPackets.Insert(u, (object)p1);
+			this.SentPackets.Insert(u, p1);
 			if (u > this.LargestSent)
 			{
 				this.LargestSent = u;
@@ -61,8 +61,8 @@ namespace CloudStorage
 				int i = 0;
 				if (p1.IsApplicationData())
 				{
-					long s = AckFrame2.ScaleDelayFromWire((long)p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
-					i = (int)Math.Min(s, (long)this.sendManager.C.GetPeerParameters().MaxAckDelay);
+					long s = AckFrame2.ScaleDelayFromWire(p.AckDelay, this.sendManager.C.GetLocalStreamLimit());
+					i = (int)Math.Min(s, sendManager.C.GetPeerParameters().MaxAckDelay);
 				}
 				this.sendManager.congestionController.e((int)(l - p1.timeSent), i);
 				if (this.sendManager.C.ShouldLogRtt())
@@ -125,7 +125,7 @@ namespace CloudStorage
 					KeyOrderedList.PacketNode last = node;
 					while (node != null && !(pO1.packetNumber > rangeEnd))
 					{
-						this.ackedPackets.Add((object)pO1);
+						this.ackedPackets.Add(pO1);
 						last = node;
 						node = node.Next;
 						if (node != null)
@@ -176,7 +176,7 @@ namespace CloudStorage
 				if (!(pV.timeSent > lossTime) || !(this.LargestAcked < pV.packetNumber + 3))
 				{
 					this.SentPackets.Remove(pO1);
-					this.lostPackets.Add((object)pV);
+					this.lostPackets.Add(pV);
 					if (!(pV.timeSent > lossTime))
 					{
 						if (this.sendManager.C.ShouldLogLoss())
@@ -231,7 +231,7 @@ namespace CloudStorage
 						StreamFrame2 pL1 = (StreamFrame2)pX1;
 						if (pL1.StreamId == l)
 						{
-							involved.Add((object)pV);
+							involved.Add(pV);
 							this.SentPackets.Remove(pO1);
 							break;
 						}
@@ -487,13 +487,13 @@ namespace CloudStorage
 					return new long[]
 					{
 						MonotonicClock.NowMilliseconds() + dur,
-						(long)1
+						1
 					};
 				}
 				return new long[]
 				{
 					MonotonicClock.NowMilliseconds() + dur,
-					(long)0
+					0
 				};
 			}
 			else
@@ -654,7 +654,7 @@ namespace CloudStorage
 				}
 				else if (this.ackTimerDeadline == 0)
 				{
-					this.ackTimerDeadline = l + (long)this.maxAckDelay;
+					this.ackTimerDeadline = l + maxAckDelay;
 					this.receiveManager.LogReceiveManager("Set ACK Alarm to " + this.ackTimerDeadline.ToString());
 				}
 				if (this.HasNewGap())
@@ -927,7 +927,7 @@ namespace CloudStorage
 			{
 				throw new ApiException(-1, "Invalid variable length integer.");
 			}
-			this.WriteVarInt((long)r);
+			this.WriteVarInt(r);
 			this.WriteVarInt(d);
 		}
 
@@ -987,7 +987,7 @@ namespace CloudStorage
 
 		public void WriteBytesWithLength(byte[] d)
 		{
-			this.WriteVarInt((long)d.Length);
+			this.WriteVarInt(d.Length);
 			if (d.Length != 0)
 			{
 				this.Write(d);
@@ -1126,7 +1126,7 @@ namespace CloudStorage
 				int c = b.ReadUInt8();
 				Frame2 e = Frame2.CreateFrame(c);
 				e.ReadFrom(b);
-				d.Add((object)e);
+				d.Add(e);
 			}
 			return d;
 		}
@@ -1224,7 +1224,7 @@ namespace CloudStorage
 			this.AckDelay = (int)a.ReadVarInt();
 			long rangeCount = a.ReadVarInt();
 			int k = (int)a.ReadVarInt();
-			if (rangeCount < 0L || rangeCount > (long)(a.GetRemaining() / 2))
+			if (rangeCount < 0L || rangeCount > a.GetRemaining() / 2)
 			{
 				throw new ApiException(-1, "Failed to decode ACK frame.");
 			}
@@ -1254,9 +1254,9 @@ namespace CloudStorage
 		{
 			a.WriteUInt8(2);
 			a.WriteVarInt(this.AckRanges[1]);
-			a.WriteVarInt((long)this.AckDelay);
-			a.WriteVarInt((long)(this.AckRanges.Length / 2 - 1));
-			a.WriteVarInt((long)((int)(this.AckRanges[1] - this.AckRanges[0])));
+			a.WriteVarInt(AckDelay);
+			a.WriteVarInt(this.AckRanges.Length / 2 - 1);
+			a.WriteVarInt((int)(this.AckRanges[1] - this.AckRanges[0]));
 			for (int i = 2; i < this.AckRanges.Length; i += 2)
 			{
 				long g = this.AckRanges[i - 2] - this.AckRanges[i + 1] - 2L;
@@ -1281,7 +1281,7 @@ namespace CloudStorage
 
 		public static int CountAckRangesFitting(long[] a, long c)
 		{
-			int l = 1 + PacketBuffer2.GetVarIntLength(a[1]) + PacketBuffer2.GetVarIntLength(c) + 8 + PacketBuffer2.GetVarIntLength((long)((int)(a[1] - a[0])));
+			int l = 1 + PacketBuffer2.GetVarIntLength(a[1]) + PacketBuffer2.GetVarIntLength(c) + 8 + PacketBuffer2.GetVarIntLength((int)(a[1] - a[0]));
 			int i = 1;
 			for (int n = 2; n < a.Length; n += 2)
 			{
@@ -1430,7 +1430,7 @@ namespace CloudStorage
 		{
 			this.Offset = a.ReadVarInt();
 			long length = a.ReadVarInt();
-			if (length < 0L || length > (long)a.GetRemaining())
+			if (length < 0L || length > a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode CRYPTO frame.");
 			}
@@ -1461,7 +1461,7 @@ namespace CloudStorage
 		public override void ReadFrom(PacketBuffer2 a)
 		{
 			long tokenLength = a.ReadVarInt();
-			if (tokenLength < 0L || tokenLength > (long)a.GetRemaining())
+			if (tokenLength < 0L || tokenLength > a.GetRemaining())
 			{
 				throw new ApiException(-1, "Failed to decode NEW_TOKEN frame.");
 			}
@@ -1550,7 +1550,7 @@ namespace CloudStorage
 			if (this.GetEncodedLength())
 			{
 				long length = a.ReadVarInt();
-				if (length < 0L || length > (long)a.GetRemaining())
+				if (length < 0L || length > a.GetRemaining())
 				{
 					throw new ApiException(-1, "Failed to decode STREAM frame.");
 				}
@@ -1580,7 +1580,7 @@ namespace CloudStorage
 			}
 			if (!(this.DataLength < 0))
 			{
-				a.WriteVarInt((long)this.DataLength);
+				a.WriteVarInt(DataLength);
 			}
 			a.Write(this.Data);
 		}

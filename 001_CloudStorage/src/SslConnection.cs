@@ -380,12 +380,12 @@ namespace CloudStorage {
             // only decrypted bytes are offered; otherwise all bytes are offered. AL returns how
             // many it took, and that many are removed from the front of the buffer.
             if (!handshaking) {
-                _Retcode = resuming ? (int) uExtraOfs : (int) total_received;
+                _Retcode = resuming ? uExtraOfs : total_received;
                 _Retcode = my_storage.AL(recv_buf, 0, _Retcode);
                 if (resuming) {
-                    uExtraOfs = (int) (uExtraOfs - _Retcode);
+                    uExtraOfs = uExtraOfs - _Retcode;
                 }
-                total_received = (int) (total_received - _Retcode);
+                total_received = total_received - _Retcode;
                 Array.Copy(recv_buf, _Retcode, recv_buf, 0, total_received);
             }
             if (shutting_down && total_received == 0) {
@@ -400,7 +400,7 @@ namespace CloudStorage {
         /// </summary>
         public void SendData(byte[] sz, int _StartI, int l, int params1) {
             lock (outlock) {
-                ((StringUtil)this).S();
+                this.S();
                 if (handshaking) {
                     throw new SocketException(10035);
                 }
@@ -631,7 +631,7 @@ namespace CloudStorage {
                                                 ref issuer,
                                                 ref server_cert_str,
                                                 ref chain_str);
-                                        schannel_checkmode = (int) (schannel_checkmode & 0x7FFFFFFF);
+                                        schannel_checkmode = schannel_checkmode & 0x7FFFFFFF;
                                     }
                                 } catch (Exception) {
                                 }
@@ -966,9 +966,9 @@ namespace CloudStorage {
                         _Retcode.ToString("x")));
                 return;
             }
-            headers = (int) Sizes.cbHeader;
-            max_message = (int) Sizes.cbMaximumMessage;
-            trailers = (int) Sizes.cbTrailer;
+            headers = Sizes.cbHeader;
+            max_message = Sizes.cbMaximumMessage;
+            trailers = Sizes.cbTrailer;
             try {
                 // The send buffer holds one full record: header, maximum message and trailer.
                 tx1 = new byte[headers + max_message + trailers];
@@ -1234,7 +1234,7 @@ namespace CloudStorage {
                     event_target.FireSSLStatus("Error in response record: The server returned a record larger than the maximum supported size (16K).");
                 }
                 reader.n();
-                record_data_length = (int) reader.I();
+                record_data_length = reader.I();
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
@@ -1248,8 +1248,8 @@ namespace CloudStorage {
                     return false;
                 }
                 while (ext_len > 0) {
-                    int cur_type = (int) reader.D();
-                    int length = (int) reader.D();
+                    int cur_type = reader.D();
+                    int length = reader.D();
                     if (cur_type == 16) {
                         int ucProtocol;
                         for (ucProtocol = reader.D(); ucProtocol > 0;) {
@@ -1289,7 +1289,7 @@ namespace CloudStorage {
                     event_target.FireSSLStatus("Error in response record: The client returned a record larger than the maximum supported size (16K).");
                 }
                 reader.n();
-                record_data_length = (int) reader.I();
+                record_data_length = reader.I();
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
@@ -1301,7 +1301,7 @@ namespace CloudStorage {
                 }
                 while (ext_len > 0) {
                     reader.D();
-                    int length = (int) reader.D();
+                    int length = reader.D();
                     reader.fj(length);
                     ext_len -= 4 + length;
                 }
@@ -1325,7 +1325,7 @@ namespace CloudStorage {
                 reader.n();
                 reader.D();
                 reader.D();
-                return (int) reader.n();
+                return reader.n();
             } catch {
                 return -1;
             }
@@ -1345,10 +1345,10 @@ namespace CloudStorage {
                 reader.fj(32);
                 reader.fj(reader.n());
                 // The cipher suite list length is in bytes, and each suite is 2 bytes.
-                int count = (int) reader.D() / 2;
+                int count = reader.D() / 2;
                 text.Append("Cipher Suites:\r\n    ");
                 for (int i = 0; i < count; ++i) {
-                    int cipher = (int) reader.D() & 0xFFFF;
+                    int cipher = reader.D() & 0xFFFF;
                     if (i > 0) {
                         text.Append(";\r\n    ");
                     }
@@ -1374,7 +1374,7 @@ namespace CloudStorage {
                 reader.D();
                 reader.fj(32);
                 reader.fj(reader.n());
-                int suite = (int) reader.D() & 0xFFFF;
+                int suite = reader.D() & 0xFFFF;
                 text.Append("Selected Cipher Suite: ");
                 text.Append(CipherSuiteNames2.H(suite));
                 string suite_name = CipherSuiteNames2.H(suite);
@@ -1398,7 +1398,7 @@ namespace CloudStorage {
                 SshWriter reader = new SshWriter();
                 reader.C(rv);
                 reader.n();
-                int version = (int) reader.D();
+                int version = reader.D();
                 text.Append("Selected TLS Version: ");
                 switch (version) {
                     case TLS1_2_VERSION:

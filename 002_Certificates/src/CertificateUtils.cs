@@ -12,7 +12,7 @@ namespace Certificates {
                 return "";
             }
             // Known OIDs are mapped to short names. Any other OID is returned unchanged.
-            return OidToAlgorithmName(new string((sbyte*) (*(*context).pCertInfo).SignatureAlgorithm.pszObjId));
+            return OidToAlgorithmName(new string((*(*context).pCertInfo).SignatureAlgorithm.pszObjId));
         }
 
         internal static unsafe string GetVersion(nint certContext) {
@@ -39,7 +39,7 @@ namespace Certificates {
             if (context == null || (*context).pCertInfo == null) {
                 return "";
             }
-            return OidToAlgorithmName(new string((sbyte*) (*(*context).pCertInfo).SubjectPublicKeyInfo.Algorithm.pszObjId));
+            return OidToAlgorithmName(new string((*(*context).pCertInfo).SubjectPublicKeyInfo.Algorithm.pszObjId));
         }
 
         internal static unsafe string GetSubjectName(nint certContext) {
@@ -355,7 +355,7 @@ namespace Certificates {
             // byte, and on a hit the earlier context is freed and replaced. If there is no hit,
             // the subject match (if any) is kept.
             if (encoded != null && encoded.Length > 0) {
-                nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*) (IntPtr) nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
+                nsoftware.Sys.Internal.Public.CERT_CONTEXT* wanted = (nsoftware.Sys.Internal.Public.CERT_CONTEXT*) (void*)nsoftware.Sys.Internal.Public.WinSSL.CertCreateCertificateContext(65537, encoded, encoded.Length);
                 nsoftware.Sys.Internal.Public.CERT_CONTEXT* candidate;
                 previous = null;
                 while (wanted != null && (candidate = CertApi.CertFindCertificateInStore(store, 65537, 0, 0, IntPtr.Zero, previous)) != null) {
@@ -402,7 +402,7 @@ namespace Certificates {
                     }
                 }
                 string serial = "";
-                byte* serialBytes = (byte*) (void*) (IntPtr) (*(*context).pCertInfo).SerialNumber.pbData;
+                byte* serialBytes = (byte*) (void*)(*(*context).pCertInfo).SerialNumber.pbData;
                 // The serial is stored least-significant byte first, so it is read backwards to
                 // build the usual big-endian hex string. For example, stored bytes 01 A2 become
                 // "A201". Comparison with serialNumber is an exact ordinal match: uppercase, no
@@ -471,7 +471,7 @@ namespace Certificates {
         internal static unsafe byte[] GetAlgorithmParametersBytes(nsoftware.Sys.Internal.Public.CERT_PUBLIC_KEY_INFO keyInfo) {
             byte[] result = new byte[keyInfo.Algorithm.Parameters.cbData];
             fixed (byte* target = result) {
-                NativeUtil.Copy(target, (byte*) (void*) (IntPtr) keyInfo.Algorithm.Parameters.pbData, result.Length);
+                NativeUtil.Copy(target, (byte*) (void*)keyInfo.Algorithm.Parameters.pbData, result.Length);
             }
             return result;
         }
@@ -488,7 +488,7 @@ namespace Certificates {
 
         internal static unsafe string GetExtensionOid(nint extensionPtr) {
             nsoftware.Sys.Internal.Public.CERT_EXTENSION* extension = (nsoftware.Sys.Internal.Public.CERT_EXTENSION*) (void*) (IntPtr) extensionPtr;
-            return new string((sbyte*) (*extension).pszObjId);
+            return new string((*extension).pszObjId);
         }
 
         internal static unsafe byte[] GetExtensionValue(nint extensionPtr) {
@@ -496,7 +496,7 @@ namespace Certificates {
             nsoftware.Sys.Internal.Public.CRYPT_BLOB blob = (*extension).Value;
             byte[] result = new byte[blob.cbData];
             fixed (byte* target = result) {
-                NativeUtil.Copy(target, (byte*) (void*) (IntPtr) blob.pbData, blob.cbData);
+                NativeUtil.Copy(target, (byte*) (void*)blob.pbData, blob.cbData);
             }
             return result;
         }
@@ -613,7 +613,7 @@ namespace Certificates {
                 // call, so after an empty password fails, the same flag set is retried with null
                 // before moving on to the next set.
                 if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                    store = CertApi.PFXImportCertStore(&blob, (string) null, flagSets[i]);
+                    store = CertApi.PFXImportCertStore(&blob, null, flagSets[i]);
                 }
             }
             if (store == IntPtr.Zero) {
@@ -638,7 +638,7 @@ namespace Certificates {
                     store = CertApi.PFXImportCertStore(&blob, password, flagSets[i]);
                     // The empty-password retry with null happens here as well, once per flag set.
                     if (password != null && password.Length == 0 && store == IntPtr.Zero) {
-                        store = CertApi.PFXImportCertStore(&blob, (string) null, flagSets[i]);
+                        store = CertApi.PFXImportCertStore(&blob, null, flagSets[i]);
                     }
                 }
                 if (store == IntPtr.Zero) {
@@ -711,7 +711,7 @@ namespace Certificates {
                 parameters.cAlpnIds = 0u;
                 parameters.rgstrAlpnIds = IntPtr.Zero;
                 parameters.dwFlags = flags;
-                status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&credential), 0u, 0u, handle, (void*) (&expiry));
+                status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, &credential, 0u, 0u, handle, &expiry);
             }
             else {
                 legacyCredential.hRootStore = null;
@@ -761,7 +761,7 @@ namespace Certificates {
                 // array leaves palgSupportedAlgs null and cSupportedAlgs at 0.
                 fixed (uint* algorithms = algorithmIds) {
                     legacyCredential.palgSupportedAlgs = algorithms;
-                    status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, (void*) (&legacyCredential), 0u, 0u, handle, (void*) (&expiry));
+                    status = nsoftware.Sys.Internal.Public.SecurityBase.AcquireCredentialsHandle(null, package, credentialUse, null, &legacyCredential, 0u, 0u, handle, &expiry);
                 }
             }
             // On failure the partially acquired handle is released before throwing, so the caller
