@@ -37,17 +37,17 @@ namespace CloudStorage {
    W(fileName,"FileName must be specified when calling this method.",true);
    TextBuffer2 request = new TextBuffer2();
    W("b2_start_large_file",request);
-   ((ClientBase)this).StartNewRequest();
+   this.StartNewRequest();
    await dud.Lq();
-   await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
-   await ((ClientBase)this).WriteJsonStringAsync("fileName",fileName);
+   await this.WriteJsonStringAsync("bucketId",bucketId);
+   await this.WriteJsonStringAsync("fileName",fileName);
    // When no content type is set, "b2/x-auto" is sent so the service picks the content type
    // itself.
-   await ((ClientBase)this).WriteJsonStringAsync("contentType",(cwl.Length()>0?cwl.GetText():"b2/x-auto"));
+   await this.WriteJsonStringAsync("contentType",(cwl.Length()>0?cwl.GetText():"b2/x-auto"));
    await g("fileInfo",false);
    await dud.LE();
    await T(request.GetText(),2,dud.r());
-   ((ClientBase)this).SelectPath("/json/fileId");
+   this.SelectPath("/json/fileId");
    return GetResponseText();
   }
   internal async Task UpdateBucketAsync(string bucketId,string bucketType,bool includeBucketInfo) {
@@ -58,10 +58,10 @@ namespace CloudStorage {
    W(bucketId,"BucketId must be specified when calling this method.",true);
    TextBuffer2 request = new TextBuffer2();
    W("b2_update_bucket",request);
-   ((ClientBase)this).StartNewRequest();
+   this.StartNewRequest();
    await dud.Lq();
-   await ((ClientBase)this).WriteJsonStringAsync("accountId",cwb.e());
-   await ((ClientBase)this).WriteJsonStringAsync("bucketId",bucketId);
+   await this.WriteJsonStringAsync("accountId",cwb.e());
+   await this.WriteJsonStringAsync("bucketId",bucketId);
    await WriteJsonPropertyAsync("bucketType",bucketType,2);
    if (includeBucketInfo) {
     await g("bucketInfo",true);
@@ -69,7 +69,7 @@ namespace CloudStorage {
    // ifRevisionIs is sent only when a revision is set, so the update applies only to that bucket
    // revision.
    if(cwr.Length()>0) {
-    await ((ClientBase)this).WriteJsonValueAsync("ifRevisionIs",cwr.ToLong());
+    await this.WriteJsonValueAsync("ifRevisionIs",cwr.ToLong());
    }
    await dud.LE();
    await T(request.GetText(),2,dud.r());
@@ -107,7 +107,7 @@ namespace CloudStorage {
    await a(cwp,false);
    // A second request is built and sent only when S() reports true after the first response is
    // read.
-   if(((ClientBase)this).IsResponseTrue()){
+   if(this.IsResponseTrue()){
     TextBuffer2 secondRequest = new TextBuffer2();
     ce(secondRequest);
     await Gs(secondRequest);

@@ -84,7 +84,7 @@ namespace CloudStorage
                 ResetRequestState();
             }
 
-            ((ClientBase)this).SetJsonPath("/json/fileId");
+            this.SetJsonPath("/json/fileId");
             fileId = ReadStringValue();
 
             return fileId;
@@ -123,7 +123,7 @@ namespace CloudStorage
         {
             // The source modified time is written only into the "fileInfo" object, and only when a
             // value is set.
-            bool hasSrcModified = ((CharsetHolder)this).CompareNames("fileInfo", FileName) == 0 && srcLastModified_.Length > 0;
+            bool hasSrcModified = this.CompareNames("fileInfo", FileName) == 0 && srcLastModified_.Length > 0;
             // Nothing at all is written when there are no fields to emit, unless ForceSend asks
             // for an empty object.
             if (!ForceSend && nonCoreFields_.Count == 0 && !hasSrcModified) 
@@ -136,14 +136,14 @@ namespace CloudStorage
 
             if (hasSrcModified) 
             {
-                await ((ClientBase)this).WriteStringPropertyAsync("src_last_modified_millis", srcLastModified_.Value);
+                await this.WriteStringPropertyAsync("src_last_modified_millis", srcLastModified_.Value);
             }
 
             FileInfoEntry2 currentInfo = null;
             for (int infoIndex = 0; infoIndex < nonCoreFields_.Count; infoIndex++) 
             {
                 currentInfo = (FileInfoEntry2) nonCoreFields_[infoIndex];
-                await ((ClientBase)this).WriteStringPropertyAsync(currentInfo.GetName(), currentInfo.GetValue());
+                await this.WriteStringPropertyAsync(currentInfo.GetName(), currentInfo.GetValue());
             }
 
             await jsonWriter_.WriteEndObjectAsync();
@@ -234,7 +234,7 @@ namespace CloudStorage
 
             // A remote path stands in as the prefix only when no prefix was given explicitly, and
             // once copied it stays in prefix_ for later calls.
-            if (((CharsetHolder)this).GetLength(remotePath_.GetValue()) > 0 && prefix_.Length == 0) 
+            if (this.GetLength(remotePath_.GetValue()) > 0 && prefix_.Length == 0) 
             {
                 prefix_.Set(remotePath_.GetValue());
             }

@@ -82,7 +82,7 @@ namespace CloudStorage
                     if (!pJ())
                         log.AppendFormat(": %s", new object[1]
                         {
-                            (object) GetResponseText()
+                            GetResponseText()
                         });
                 }
             }

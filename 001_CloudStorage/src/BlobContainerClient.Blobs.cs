@@ -14,10 +14,10 @@ namespace CloudStorage{
 			AddHeader("comp", "list");
 			AddHeaderIfValue("marker", clx.GetText());
 			AddHeaderIfValue("prefix", cmm.GetText());
-			AddHeaderIfInt(cmk > 0, "maxresults", (int)(cmk));
+			AddHeaderIfInt(cmk > 0, "maxresults", cmk);
     
 			AddHeaderIf(cmj, "include", "metadata");
-			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
+			await this.SendCommandAsync(request.GetText(), 1, "");
 			// Results accumulate across pages only when enabled and a continuation marker is
 			// present; otherwise the first page clears the list.
 			if(!(AccumulatePages) || clx.Length() == 0){O.Clear();}
@@ -46,7 +46,7 @@ namespace CloudStorage{
 				M(listType, true, ExtraBuffer);
 				AddHeader("blocklisttype", ExtraBuffer.GetText());
 			}
-			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
+			await this.SendCommandAsync(request.GetText(), 1, "");
 			await fg();
 		}
     
@@ -63,7 +63,7 @@ namespace CloudStorage{
 			AddHeaderIfValue("marker", clu.GetText());
 			AddHeaderIfValue("prefix", cmm.GetText());
 			AddHeaderIfValue("delimiter", clt.GetText());
-			AddHeaderIfInt(cmk > 0, "maxresults", (int)(cmk));
+			AddHeaderIfInt(cmk > 0, "maxresults", cmk);
 			include = new StringList2();
 			if(cmf){include.Add("deleted");}
 			if(cmj){include.Add("metadata");}
@@ -72,7 +72,7 @@ namespace CloudStorage{
 			// Flags are joined with commas, and an empty list leaves the include parameter out.
 			WriteJoinedValues(include, ",", ExtraBuffer);
 			AddHeaderIfValue("include", ExtraBuffer.GetText());
-			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
+			await this.SendCommandAsync(request.GetText(), 1, "");
 			// Same paging rule as for containers, applied to both the blob list and the prefix
 			// list.
 			if(!(AccumulatePages) || clu.Length() == 0){m.Clear();}
@@ -100,7 +100,7 @@ namespace CloudStorage{
 				ExtraBuffer.Append(RangeHeader.GetText());
 				AddRequestHeaderIfNotEmpty("x-ms-range", ExtraBuffer.GetText());
 			}
-			await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 1, "");
+			await this.SendCommandAsync(request.GetText(), 1, "");
 			fO();
 		}
     
@@ -141,14 +141,14 @@ namespace CloudStorage{
 				cmy.CopyFrom(request);
 				// A blob that already exists must be a block blob; an empty tag means nothing was
 				// found and the check is skipped.
-				if(((CharsetHolder)(this)).GetLength(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
+				if(this.GetLength(blobProperties.GetTag()) > 0 && blobProperties.GetLevel() != 0){throw new ApiException(604, "The specified blob is not a block blob.");}
 				py(sourceName);
 				blockListRequest = new TextBuffer2();
 				U(clw.GetText(), blobName, blockListRequest);
 				AddHeader("comp", "blocklist");
 				// The ETag from the properties lookup is preferred over the caller's If-Match
 				// value, so the commit fails if the blob changed in between.
-				AddRequestHeaderIfNotEmpty("If-Match", ((CharsetHolder)(this)).GetLength(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.GetText());
+				AddRequestHeaderIfNotEmpty("If-Match", this.GetLength(blobProperties.GetNote()) > 0 ? blobProperties.GetNote() : a.GetText());
 				pm(cmr ? k : uploadOptions);
 				if(blobProperties.IsReady()){AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());}
 				// Stored blob properties are carried over only when the caller set no x-ms-blob-
@@ -176,7 +176,7 @@ namespace CloudStorage{
 				}
 				await X.Z();
 				await X.I();
-				await ((TransferBase)(this)).SendCommandAsync(blockListRequest.GetText(), 5, X.g());
+				await this.SendCommandAsync(blockListRequest.GetText(), 5, X.g());
 			}finally{
 				LogRequestResponse = false;
 				ResetRequestState();
@@ -188,7 +188,7 @@ namespace CloudStorage{
 			fk();
 			ThrowIfEmpty(blobName, "BlockBlob must be specified when calling this method.", true);
 			CheckNotEmpty(blockId, "BlockId must be specified when calling this method.");
-			await q(blobName, blockId, ExtraBuffer, (ByteBuffer2)(null));
+			await q(blobName, blockId, ExtraBuffer, null);
 			return ExtraBuffer.GetText();
 		}
     
@@ -207,11 +207,11 @@ namespace CloudStorage{
 			request = new TextBuffer2();
 			U(clw.GetText(), blobName, request);
 			AddHeader("comp", "page");
-			((TransferBase)(this)).AddRequestHeader("x-ms-page-write", "update");
+			this.AddRequestHeader("x-ms-page-write", "update");
 			// The range is inclusive at both ends, so a 1024-byte upload at offset 512 sends
 			// "bytes=512-1535".
 			ExtraBuffer.Format("bytes=%lld-%lld", new object[]{writeOffset, writeOffset + length - 1});
-			((TransferBase)(this)).AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
+			this.AddRequestHeader("x-ms-range", ExtraBuffer.GetText());
 			AddRequestHeaderIfNotEmpty("x-ms-lease-id", cmi.GetText());
 			AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 			await D(request.GetText(), false);
@@ -221,7 +221,7 @@ namespace CloudStorage{
 			// Renew, change and release all act on an existing lease, so the stored lease ID is
 			// required for them.
 			if(leaseAction >= 1 && leaseAction <= 3 && cmi.Length() == 0){throw new ApiException(202, "The LeaseId property must be set before calling this method with a LeaseAction of 1, 2, or 3.");}
-			if(leaseAction == 2 && ((CharsetHolder)(this)).GetLength(proposedLeaseId) == 0){throw new ApiException(202, "When LeaseAction is 2, NewLeaseId must be specified.");}
+			if(leaseAction == 2 && this.GetLength(proposedLeaseId) == 0){throw new ApiException(202, "When LeaseAction is 2, NewLeaseId must be specified.");}
 			// A new lease lasts 15 to 60 seconds, or -1 for infinite; a break period may be 0 to
 			// 60, or -1 to leave the header out.
 			if(leaseAction == 0 && duration != -1 && (duration < 15 || duration > 60)){throw new ApiException(202, "When LeaseAction is 0, Duration must be -1 (infinite), or a number of seconds in the range 15 to 60.");}
@@ -233,23 +233,23 @@ namespace CloudStorage{
 				U(clw.GetText(), resourceName, request);
 				AddHeader("comp", "lease");
 				M(leaseAction, ExtraBuffer);
-				((TransferBase)(this)).AddRequestHeader("x-ms-lease-action", ExtraBuffer.GetText());
+				this.AddRequestHeader("x-ms-lease-action", ExtraBuffer.GetText());
 				// An empty resource name targets the container's lease, which takes the container
 				// restype instead of an If-Match condition.
-				if(((CharsetHolder)(this)).GetLength(resourceName) == 0){
+				if(this.GetLength(resourceName) == 0){
 					AddHeader("restype", "container");
 				}else{
 					AddRequestHeaderIfNotEmpty("If-Match", a.GetText());
 				}
 				if(leaseAction >= 1 && leaseAction <= 3){
-					((TransferBase)(this)).AddRequestHeader("x-ms-lease-id", cmi.GetText());
+					this.AddRequestHeader("x-ms-lease-id", cmi.GetText());
 				}
 				if(leaseAction == 0 || leaseAction == 2){
 					AddRequestHeaderIfNotEmpty("x-ms-proposed-lease-id", proposedLeaseId);
 				}
 				if(leaseAction == 0){AddRequestHeaderInt("x-ms-lease-duration", duration);}
 				if(leaseAction == 4 && duration != -1){AddRequestHeaderInt("x-ms-lease-break-period", duration);}
-				await ((TransferBase)(this)).SendCommandAsync(request.GetText(), 5, "");
+				await this.SendCommandAsync(request.GetText(), 5, "");
 				// Acquire (0) and renew (1) take the lease ID from the response; change (2) keeps
 				// the proposed ID, release (3) clears it and break (4) leaves it as is.
 				if(leaseAction <= 1){

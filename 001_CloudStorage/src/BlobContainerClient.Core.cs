@@ -353,11 +353,11 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
 
     AddHeader("comp", "copy");
     AddHeader("copyid", copyId);
-    ((TransferBase)this).AddRequestHeader("x-ms-copy-action", "abort");
+    this.AddRequestHeader("x-ms-copy-action", "abort");
     // The lease header is sent only when a lease id is set.
     AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
 
-    await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
+    await this.SendCommandAsync(uri.GetText(), 5, "");
   }
 
   public async Task AddBlockListEntryAsync(string id, int blockListType)
@@ -505,7 +505,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   private void ParseResponseHeaders()
   {
     TextBuffer2 line = new TextBuffer2();
-    ((TransferBase)this).AddRequestHeader("x-ms-version", apiVersion.GetText());
+    this.AddRequestHeader("x-ms-version", apiVersion.GetText());
 
     HeaderParser2 parser = new HeaderParser2();
     Header header = null;

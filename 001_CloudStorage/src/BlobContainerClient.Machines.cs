@@ -97,7 +97,7 @@ namespace CloudStorage {
               }
               // The container is stored and announced before its metadata is read, so metadata
               // events always follow the container event for the same name.
-              Owner.O.Add((object) container);
+              Owner.O.Add(container);
               Owner.FireContainerList(container.GetSummary(), container.GetDetail(), container.GetBody(), container.IsLocked(), container.GetPriority());
               hasContentInfo = Owner.cmj;
               this.hasMetadata = hasContentInfo;
@@ -117,7 +117,7 @@ namespace CloudStorage {
               for (listingIndex = 1; listingIndex <= listingLimit; listingIndex++) {
                 Owner.H(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
-                if (((CharsetHolder)Owner).CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
+                if (Owner.CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
                   Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.GetNodeText());
                 }
               }
@@ -195,7 +195,7 @@ namespace CloudStorage {
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
-              blockList.Z(blockData, ((CharsetHolder)owner).GetLength(blockData));
+              blockList.Z(blockData, owner.GetLength(blockData));
             } else {
               blockList.Set(blockData);
             }
@@ -317,7 +317,7 @@ namespace CloudStorage {
                 }
               } else {
                 owner.cna.n(length);
-                if (Suspend(((TransferBase)owner).SendCommandAsync(blobName, 5, ""), 3)) {
+                if (Suspend(owner.SendCommandAsync(blobName, 5, ""), 3)) {
                   suspended = true;
                   return;
                 }
@@ -411,10 +411,10 @@ namespace CloudStorage {
               owner.ClearLogs();
               // Nothing is transferred when StartByte has already reached offset; only the
               // finishing call runs then.
-              transferring = ((TransferBase)owner).StartByte < offset;
+              transferring = owner.StartByte < offset;
               if (transferring) {
                 // A transfer starting at byte 0 drops any earlier entries in clm.
-                if (((TransferBase)owner).StartByte == 0) {
+                if (owner.StartByte == 0) {
                   owner.clm.Clear();
                 }
                 if (((offset > 0) || owner.UploadStream != null) && owner.IsEncryptionConfigured()) {
@@ -453,7 +453,7 @@ namespace CloudStorage {
               }
             }
             TakeResult();
-            ((TransferBase)owner).StartByte = 0;
+            owner.StartByte = 0;
           } finally {
             if (!suspended) {
               owner.cmr = savedRetrying;
@@ -530,7 +530,7 @@ namespace CloudStorage {
               }
             }
             TakeResult();
-            ((TransferBase)owner).StartByte = (((TransferBase)owner).StartByte + source.GetLength());
+            owner.StartByte = (owner.StartByte + source.GetLength());
             requestContext = null;
           } finally {
             if (!suspended) {
@@ -610,7 +610,7 @@ namespace CloudStorage {
               owner.z(blobName, requestContext);
               owner.fj();
               if (bufferLength > 0) {
-                owner.cna.n((long)bufferLength);
+                owner.cna.n(bufferLength);
               }
               owner.fC(partNumber, requestContext.GetText());
               owner.fd();

@@ -71,7 +71,7 @@ namespace CloudStorage {
     private string Y(string value, string format, TextBuffer2 targetFormat) { return ResolveRelativeUri(value, format, targetFormat); }
     private int pr(string value) { return ParseLeaseState(value); }
     private int pt(string value) { return ParsePublicAccess(value); }
-    private int P(string value) { return (int)((CharsetHolder)this).n(value); }
+    private int P(string value) { return (int)this.n(value); }
     private void fO() { LoadPageRanges(); }
     private void pv(bool skipExisting) { SendParameters(skipExisting); }
     private void z(string url, TextBuffer2 result) { BuildQueryString(url, result); }
@@ -277,7 +277,7 @@ namespace CloudStorage {
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
       WriteMetadataHeaders(metadataList);
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 5, "");
+      await this.SendCommandAsync(uri.GetText(), 5, "");
     }
 
     /// <summary>Deletes a container (DELETE ?restype=container).</summary>
@@ -287,7 +287,7 @@ namespace CloudStorage {
       BuildBlobUri(containerName, "", uri);
       AddHeader("restype", "container");
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
+      await this.SendCommandAsync(uri.GetText(), 6, "");
     }
 
     /// <summary>Uploads a block blob in one request: the local file when one is set, else the blob data.</summary>
@@ -296,7 +296,7 @@ namespace CloudStorage {
       ThrowIfEmpty(blobName, "Blob must be specified when calling this method.", true);
       TextBuffer2 uri = new TextBuffer2();
       BuildBlobUri(containerName.GetText(), blobName, uri);
-      ((TransferBase)this).AddRequestHeader("x-ms-blob-type", "BlockBlob");
+      this.AddRequestHeader("x-ms-blob-type", "BlockBlob");
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", contentType.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-blob-content-encoding", contentEncoding.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
@@ -316,7 +316,7 @@ namespace CloudStorage {
       contentBytes.Reset();
       BeginTransfer(true);
       try {
-        await ((TransferBase)this).SendRequestAsync2(uri.GetText(), 1, "", false);
+        await this.SendRequestAsync2(uri.GetText(), 1, "", false);
         await StartUploadAsync(contentBytes, true);
       } finally {
         FinishTransfer();
@@ -335,7 +335,7 @@ namespace CloudStorage {
       BuildBlobUri(containerName.GetText(), blobName, uri);
       AddHeaderIfValue("snapshot", snapshotId.GetText());
       AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
-      await ((TransferBase)this).SendCommandAsync(uri.GetText(), 6, "");
+      await this.SendCommandAsync(uri.GetText(), 6, "");
     }
 
     private sealed partial class ContainerListMachine {

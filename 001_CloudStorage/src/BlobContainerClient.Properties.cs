@@ -8,7 +8,7 @@ namespace CloudStorage
 		{
 			// A blob name without a container cannot form a resource URL; an empty blob name
 			// targets the container itself.
-			if (container.GetLength() == 0 && ((CharsetHolder)this).GetTextLength(blobName) > 0)
+			if (container.GetLength() == 0 && this.GetTextLength(blobName) > 0)
 			{
 				throw new ApiException(202, "The Container property must be set if Blob is non-empty.");
 			}
@@ -22,18 +22,18 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildResourceUrl(container.GetText(), blobName, url);
 			// The snapshot query applies only to blob requests, never to container requests.
-			if (((CharsetHolder)this).GetTextLength(blobName) > 0)
+			if (this.GetTextLength(blobName) > 0)
 			{
 				AddHeaderIfValue("snapshot", snapshot.GetText());
 			}
 			AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
 			AddRequestHeaderIfNotEmpty("If-Match", ifMatch.GetText());
 			BeginTransferCore(false, -1L, false);
-			await ((TransferBase)this).SendRequestAsync2(url.GetText(), method, requestBody, false);
+			await this.SendRequestAsync2(url.GetText(), method, requestBody, false);
 			await StartUploadAsync(transferStream, false);
 			// The response body is forwarded only when the response has text; an empty response
 			// skips this step.
-			if (((XmlResponseBase)this).HasResponseText())
+			if (this.HasResponseText())
 			{
 				TextBuffer2 body = new TextBuffer2();
 				ReadBodyText(body);
@@ -56,7 +56,7 @@ namespace CloudStorage
 			// Level 0 sends no public-access header; 1 sends "blob" and 2 sends "container".
 			if (publicAccess > 0)
 			{
-				((TransferBase)this).AddRequestHeader("x-ms-blob-public-access", (publicAccess != 1) ? "container" : "blob");
+				this.AddRequestHeader("x-ms-blob-public-access", (publicAccess != 1) ? "container" : "blob");
 			}
 			await BeginXmlAsync();
 			// An empty signedIdentifiers collection still writes an empty SignedIdentifiers
@@ -81,7 +81,7 @@ namespace CloudStorage
 			}
 			await xmlWriter.WriteEndElementAsync();
 			await xmlWriter.WriteEndDocumentAsync();
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 5, xmlWriter.GetXml());
+			await this.SendCommandAsync(url.GetText(), 5, xmlWriter.GetXml());
 		}
 
 		internal async Task UndeleteBlobAsync(string blobName)
@@ -91,7 +91,7 @@ namespace CloudStorage
 			TextBuffer2 url = new TextBuffer2();
 			BuildResourceUrl(container.GetText(), blobName, url);
 			AddHeader("comp", "undelete");
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 5, "");
+			await this.SendCommandAsync(url.GetText(), 5, "");
 		}
 
 		internal async Task UpdateBlobPropertiesAsync(string blobName)
@@ -120,7 +120,7 @@ namespace CloudStorage
 			AddRequestHeaderIfNotEmpty("x-ms-blob-content-language", blob.GetLocale());
 			AddRequestHeaderIfNotEmpty("x-ms-blob-content-md5", blob.GetToken());
 			AddRequestHeaderIfNotEmpty("x-ms-blob-content-type", blob.GetCulture());
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 5, "");
+			await this.SendCommandAsync(url.GetText(), 5, "");
 		}
 
 		internal async Task SetMetadataAsync(string blobName)
@@ -130,11 +130,11 @@ namespace CloudStorage
 			BuildResourceUrl(container.GetText(), blobName, url);
 			// An empty blob name makes this a container metadata request, so restype=container is
 			// added only then.
-			AddHeaderIf(((CharsetHolder)this).GetTextLength(blobName) == 0, "restype", "container");
+			AddHeaderIf(this.GetTextLength(blobName) == 0, "restype", "container");
 			AddHeader("comp", "metadata");
 			AddRequestHeaderIfNotEmpty("x-ms-lease-id", leaseId.GetText());
 			AddMetadataHeaders(metadata);
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 5, "");
+			await this.SendCommandAsync(url.GetText(), 5, "");
 		}
 
 		internal async Task UpdatePageBlobPropertiesAsync(string pageBlob, long newSize, int sequenceNumberAction, long newSequenceNumber)
@@ -172,13 +172,13 @@ namespace CloudStorage
 			if (sequenceNumberAction != 0)
 			{
 				FormatSequenceNumberAction(sequenceNumberAction, ExtraBuffer);
-				((TransferBase)this).AddRequestHeader("x-ms-sequence-number-action", ExtraBuffer.GetText());
+				this.AddRequestHeader("x-ms-sequence-number-action", ExtraBuffer.GetText());
 				if (sequenceNumberAction >= 2)
 				{
 					AddRequestHeaderLong("x-ms-blob-sequence-number", newSequenceNumber);
 				}
 			}
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 5, "");
+			await this.SendCommandAsync(url.GetText(), 5, "");
 		}
 
 		internal async Task GetBlobPropertiesAsync(string blobName, string snapshotId, RequestContext blob)
@@ -188,7 +188,7 @@ namespace CloudStorage
 			AddHeaderIfValue("snapshot", snapshotId);
 			// Method code 3 is used here to read properties; ReadBlobProperties runs only after
 			// the awaited response has arrived.
-			await ((TransferBase)this).SendCommandAsync(url.GetText(), 3, "");
+			await this.SendCommandAsync(url.GetText(), 3, "");
 			ReadBlobProperties(blobName, snapshotId, blob);
 		}
 
@@ -196,26 +196,26 @@ namespace CloudStorage
 		{
 			if (await SelectNodeAsync("/SignedIdentifiers"))
 			{
-				int count = ((XmlResponseBase)this).GetNodeCount();
+				int count = this.GetNodeCount();
 				// Node indexes are 1-based, so the loop runs from 1 to count inclusive.
 				for (int index = 1; index <= count; index++)
 				{
 					TextBundle identifier = new TextBundle();
 					SelectNode("/SignedIdentifiers", index, "/Id");
-					identifier.SetSecond(((XmlResponseBase)this).GetNodeText());
+					identifier.SetSecond(this.GetNodeText());
 					// Expiry, Permission and Start are each optional; a missing node leaves its
 					// slot unset.
 					if (await SelectNodeAsync("/SignedIdentifiers", index, "/AccessPolicy/Expiry"))
 					{
-						identifier.SetFirst(((XmlResponseBase)this).GetNodeText());
+						identifier.SetFirst(this.GetNodeText());
 					}
 					if (await SelectNodeAsync("/SignedIdentifiers", index, "/AccessPolicy/Permission"))
 					{
-						identifier.SetThird(((XmlResponseBase)this).GetNodeText());
+						identifier.SetThird(this.GetNodeText());
 					}
 					if (await SelectNodeAsync("/SignedIdentifiers", index, "/AccessPolicy/Start"))
 					{
-						identifier.SetFourth(((XmlResponseBase)this).GetNodeText());
+						identifier.SetFourth(this.GetNodeText());
 					}
 					// Parsed entries are appended, so any identifiers already in the collection
 					// are kept.

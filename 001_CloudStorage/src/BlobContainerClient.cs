@@ -299,7 +299,7 @@ namespace CloudStorage {
           name.Set("x-ms-meta-");
           name.Append(item.GetName());
         }
-        ((TransferBase)this).AddRequestHeader(name.GetText(), item.GetValue());
+        this.AddRequestHeader(name.GetText(), item.GetValue());
       }
     }
     private void BuildBlobUri(string container, string blob, TextBuffer2 uri) {
@@ -447,7 +447,7 @@ namespace CloudStorage {
       properties.Reset();
       properties.SetTitle(GetHeaderValue("x-ms-access-tier"));
       properties.SetDescription(GetHeaderValue("x-ms-access-tier-change-time"));
-      properties.SetActive(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
+      properties.SetActive(this.CompareNamesExact("true", GetHeaderValue("x-ms-access-tier-inferred")) == 0);
       properties.SetAuthor(GetHeaderValue("x-ms-archive-status"));
       properties.SetCategory(GetHeaderValue("Cache-Control"));
       // The endpoint comes from the client's current blob path, not from a response header.
@@ -455,13 +455,13 @@ namespace CloudStorage {
       properties.SetVersion(GetHeaderValue("Content-Disposition"));
       properties.SetSource(GetHeaderValue("Content-Encoding"));
       properties.SetLocale(GetHeaderValue("Content-Language"));
-      properties.SetTimestamp(((CharsetHolder)this).n(GetHeaderValue("Content-Length")));
+      properties.SetTimestamp(this.n(GetHeaderValue("Content-Length")));
       properties.SetToken(GetHeaderValue("Content-MD5"));
       properties.SetCulture(GetHeaderValue("Content-Type"));
       properties.SetSubject(GetHeaderValue("x-ms-creation-time"));
       properties.SetNote(GetHeaderValue("ETag"));
-      properties.SetReady(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      properties.SetClosed(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      properties.SetReady(this.CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      properties.SetClosed(this.CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       properties.SetRetries(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       // Last-Modified is read in the HTTP date form and only converted when dateFormat is set.
       properties.SetAlias(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
@@ -471,17 +471,17 @@ namespace CloudStorage {
       // The sequence number is read only when the blob type parsed as 1, the value used for
       // PageBlob.
       if (properties.GetLevel() == 1) {
-        properties.SetOffset(((CharsetHolder)this).n(GetHeaderValue("x-ms-blob-sequence-number")));
+        properties.SetOffset(this.n(GetHeaderValue("x-ms-blob-sequence-number")));
       }
     }
     private void ReadContainerProperties(string summary, ResponseDetails details) {
       // Resetting first keeps values from a previously read container out of this one.
       details.Reset();
       details.SetBody(GetHeaderValue("ETag"));
-      details.SetEnabled(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
-      details.SetVisible(((CharsetHolder)this).CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
-      details.SetLocked(((CharsetHolder)this).CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
-      details.SetDirty(((CharsetHolder)this).CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
+      details.SetEnabled(this.CompareNamesExact("true", GetHeaderValue("x-ms-has-immutability-policy")) == 0);
+      details.SetVisible(this.CompareNamesExact("true", GetHeaderValue("x-ms-has-legal-hold")) == 0);
+      details.SetLocked(this.CompareNamesExact("locked", GetHeaderValue("x-ms-lease-status")) == 0);
+      details.SetDirty(this.CompareNamesExact("infinite", GetHeaderValue("x-ms-lease-duration")) == 0);
       details.SetPriority(ParseLeaseState(GetHeaderValue("x-ms-lease-state")));
       details.SetDetail(ResolveRelativeUri(GetHeaderValue("Last-Modified"), "ddd, dd MMM yyyy HH':'mm':'ss 'GMT'", dateFormat));
       details.SetSummary(summary);

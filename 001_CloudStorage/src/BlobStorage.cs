@@ -489,14 +489,14 @@ namespace CloudStorage {
 			BlockEntry entry = new BlockEntry ();
 			entry.SetId (id);
 			entry.SetListType (blockListType);
-			blocks.Add ((object) entry);
+			blocks.Add (entry);
 		}
 
 		public void AddMetadata (string name, string value) {
 			MetadataEntry2 entry = new MetadataEntry2 ();
 			entry.SetName (name);
 			entry.SetValue (value);
-			metadata.Add ((object) entry);
+			metadata.Add (entry);
 		}
 
 		public void AddQueryParameter (string name, string value) {
@@ -765,7 +765,7 @@ namespace CloudStorage {
 			ReadCopyHeaders ();
 			appendedBlockCount = ParseLong (GetResponseHeader ("x-ms-blob-committed-block-count"));
 			blobs.Clear ();
-			blobs.Add ((object) item);
+			blobs.Add (item);
 			metadata.Clear ();
 			this.ReadMetadataHeaders (metadata);
 			FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
@@ -801,7 +801,7 @@ namespace CloudStorage {
 			ReadContainerHeaders (container.GetText (), item);
 			containers.Clear ();
 			metadata.Clear ();
-			containers.Add ((object) item);
+			containers.Add (item);
 			this.ReadMetadataHeaders (metadata);
 			FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
 			MetadataEntry2 entry = null;
@@ -923,7 +923,7 @@ namespace CloudStorage {
 
 			// LeaseBreakPeriod holds the seconds returned by a break and is -1 after any other
 			// action.
-			leaseBreakPeriod = leaseAction == 4 ? ((StringUtil) this).ToInt (GetResponseHeader ("x-ms-lease-time")) : - 1;
+			leaseBreakPeriod = leaseAction == 4 ? this.ToInt (GetResponseHeader ("x-ms-lease-time")) : - 1;
 		}
 
 		/// <summary>
@@ -1507,7 +1507,7 @@ namespace CloudStorage {
 						identifier.SetUser (this.S ());
 					}
 
-					signedIdentifiers.Add ((object) identifier);
+					signedIdentifiers.Add (identifier);
 				}
 
 			}
@@ -1658,7 +1658,7 @@ namespace CloudStorage {
 						item.SetBlobType (this.ParseBlobType (this.S ()));
 					}
 
-					blobs.Add ((object) item);
+					blobs.Add (item);
 					FireBlobList (item.GetName (), item.GetContainerName (), item.GetBlobType (), item.GetSnapshot (), item.GetContentLength (), item.GetContentType (), item.GetCreationTime (), item.GetLastModified (), item.GetETag (), item.GetDeleted (), item.GetLeased (), item.GetLeaseState ());
 					// Metadata entries the service reports as invalid (x-ms-invalid-name) are
 					// skipped.
@@ -1714,7 +1714,7 @@ namespace CloudStorage {
 					MoveToChildPath (path, i, "/Size");
 					block.SetSize (base.C ());
 					block.SetListType (blockListType);
-					blocks.Add ((object) block);
+					blocks.Add (block);
 					FireBlockList (block.GetId (), block.GetListType (), block.GetSize ());
 				}
 
@@ -1781,7 +1781,7 @@ namespace CloudStorage {
 					item.SetPublicAccess (this.ParsePublicAccess (this.S ()));
 				}
 
-				containers.Add ((object) item);
+				containers.Add (item);
 				FireContainerList (item.GetName (), item.GetETag (), item.GetLastModified (), item.GetLeased (), item.GetPublicAccess ());
 				if (listWithMetadata && TryMoveTo (path.GetText (), "/Metadata") && base.CountChildren () > 0) {
 					path.Set (base.I ());
@@ -1823,7 +1823,7 @@ namespace CloudStorage {
 					MetadataEntry2 entry = new MetadataEntry2 ();
 					entry.SetName (headerName.GetText ());
 					entry.SetValue (header.GetValue ());
-					entries.Add ((object) entry);
+					entries.Add (entry);
 				}
 
 			}
@@ -1841,7 +1841,7 @@ namespace CloudStorage {
 				range.SetStart (this.ReadLong ());
 				MoveToChildPath ("/PageList", i, "/End");
 				range.SetEnd (this.ReadLong ());
-				pageRanges.Add ((object) range);
+				pageRanges.Add (range);
 			}
 
 		}
@@ -2091,7 +2091,7 @@ namespace CloudStorage {
 					line.RemoveStart (colon + 1);
 					line.Trim ();
 					header.SetValue (line.GetText ());
-					pendingHeaders.Add ((object) header);
+					pendingHeaders.Add (header);
 				} else if (header != null) {
 					line.Trim ();
 					header.AppendValue (" " );

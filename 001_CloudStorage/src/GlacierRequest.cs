@@ -1667,11 +1667,11 @@ namespace CloudStorage {
 			this.xmlReader.ResetParser();
 			xmlReader.SetBuildTree(true);
 			try {
-				if (method.EqualsText("GET")) ((IAuthorizer)this).DoGet(requestUrl);
-				else if (method.EqualsText("POST")) ((IAuthorizer)this).DoPost(requestUrl);
+				if (method.EqualsText("GET")) this.DoGet(requestUrl);
+				else if (method.EqualsText("POST")) this.DoPost(requestUrl);
 				else if (method.EqualsText("PUT")) DoPut(requestUrl);
-				else if (method.EqualsText("DELETE")) ((IAuthorizer)this).DoDelete(requestUrl);
-				else if (method.EqualsText("HEAD")) ((IAuthorizer)this).DoHead(requestUrl);
+				else if (method.EqualsText("DELETE")) this.DoDelete(requestUrl);
+				else if (method.EqualsText("HEAD")) this.DoHead(requestUrl);
 			} catch (ServiceException ex) {
 				TextBuffer body = new TextBuffer();
 				TextBuffer message = new TextBuffer();

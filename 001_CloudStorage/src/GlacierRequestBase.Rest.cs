@@ -45,8 +45,8 @@ namespace CloudStorage {
 		/// the body; hex (upper-case when upper) or base64.</summary>
 		public void ComputeDigest(string algorithm, string path, ByteBuffer data, ByteBuffer body, bool base64, bool upper, TextBuffer result) {
 			byte[] bytes = !string.IsNullOrEmpty(path) ? File.ReadAllBytes(path) : data != null && data.Length() > 0 ? data.ToArray() : body == null ? StringUtil.EmptyBytes : body.ToArray();
-			using (System.Security.Cryptography.HashAlgorithm h = algorithm == "md5" ? (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.MD5.Create()
-				: algorithm == "sha256" ? System.Security.Cryptography.SHA256.Create() : (System.Security.Cryptography.HashAlgorithm)System.Security.Cryptography.SHA1.Create()) {
+			using (System.Security.Cryptography.HashAlgorithm h = algorithm == "md5" ? System.Security.Cryptography.MD5.Create()
+				: algorithm == "sha256" ? System.Security.Cryptography.SHA256.Create() : System.Security.Cryptography.SHA1.Create()) {
 				byte[] digest = h.ComputeHash(bytes);
 				string hex = RequestSigner.Hex(digest);
 				result.SetText(base64 ? Convert.ToBase64String(digest) : upper ? hex.ToUpperInvariant() : hex);

@@ -154,7 +154,7 @@ namespace CloudStorage {
             // downloads by default.
             this.session.createLinkAllowDownloads = true;
             this.session.downloadType = 0;
-            ((TransferBase)this.session).FragmentBufferSize = -1;
+            session.FragmentBufferSize = -1;
             // This is read and written as HashSimpleUploads, and it defaults to off.
             this.session.hashSimpleUploads = false;
             this.session.isAuthorized = false;
@@ -514,9 +514,9 @@ namespace CloudStorage {
               result = this.session.sessionExpiresAt.GetText();
             } else if(this.query.Matches("UploadFragmentSize") || this.query.Matches("FragmentSize")) {
               if(this.query.IsQuery()) {
-                result = ((TransferBase)this.session).FragmentBufferSize.ToString() ?? "";
+                result = session.FragmentBufferSize.ToString() ?? "";
               } else {
-                ((TransferBase)this.session).FragmentBufferSize = this.query.GetInt();
+                session.FragmentBufferSize = this.query.GetInt();
                 result = "";
               }
             } else if(this.query.Matches("UploadTempFile")) {
@@ -644,7 +644,7 @@ namespace CloudStorage {
           this.session.sessionEndpointsStatus.Clear();
           this.session.sessionExpiresAt.Clear();
           this.session.StartByte = 0L;
-          ((TransferBase)this.session).FragmentBufferSize = -1;
+          session.FragmentBufferSize = -1;
         } catch(Exception exception) {
           this.state = -2;
           this.builder.SetException(exception);

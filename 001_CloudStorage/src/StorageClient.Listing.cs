@@ -123,7 +123,7 @@ namespace CloudStorage {
             );
           // Stores the next marker when one is present and pJ() is false; otherwise stores an
           // empty string, which ends marker paging.
-          q(HasMoreResult && !IsSelectedNull() ? ((ClientBase)this).GetResponseText() : "");
+          q(HasMoreResult && !IsSelectedNull() ? this.GetResponseText() : "");
           break;
         case 1:
           await UpdatePagingAsync(dcr);
@@ -145,47 +145,47 @@ namespace CloudStorage {
     internal async Task LoadUserInfo(IUserInfoSink Sink) {
       bool HasAddress = await TrySelectAsync("/json/address");
       if (HasAddress) {
-        Sink.U(((ClientBase)this).GetResponseText());
+        Sink.U(this.GetResponseText());
       }
       bool HasCreatedAt = await TrySelectAsync("/json/created_at");
       if (HasCreatedAt) {
-        Sink.b(((ClientBase)this).GetResponseText());
+        Sink.b(this.GetResponseText());
       }
       bool HasLogin = await TrySelectAsync("/json/login");
       if (HasLogin) {
-        Sink.T(((ClientBase)this).GetResponseText());
+        Sink.T(this.GetResponseText());
       }
       bool HasEnterpriseId = await TrySelectAsync("/json/enterprise/id");
       if (HasEnterpriseId) {
-        Sink.l(((ClientBase)this).GetResponseText());
+        Sink.l(this.GetResponseText());
       }
       bool HasId = await TrySelectAsync("/json/id");
       if (HasId) {
-        Sink.r(((ClientBase)this).GetResponseText());
+        Sink.r(this.GetResponseText());
       }
       bool HasMaxUploadSize = await TrySelectAsync("/json/max_upload_size");
       if (HasMaxUploadSize) {
-        Sink.v(((ClientBase)this).GetResponseLong());
+        Sink.v(this.GetResponseLong());
       }
       bool HasModifiedAt = await TrySelectAsync("/json/modified_at");
       if (HasModifiedAt) {
-        Sink.I(((ClientBase)this).GetResponseText());
+        Sink.I(this.GetResponseText());
       }
       bool HasName = await TrySelectAsync("/json/name");
       if (HasName) {
-        Sink.a(((ClientBase)this).GetResponseText());
+        Sink.a(this.GetResponseText());
       }
       bool HasPhone = await TrySelectAsync("/json/phone");
       if (HasPhone) {
-        Sink.x(((ClientBase)this).GetResponseText());
+        Sink.x(this.GetResponseText());
       }
       bool HasRole = await TrySelectAsync("/json/role");
       if (HasRole) {
-        Sink.W(GetAdminRole(((ClientBase)this).GetResponseText()));
+        Sink.W(GetAdminRole(this.GetResponseText()));
       }
       bool HasStatus = await TrySelectAsync("/json/status");
       if (HasStatus) {
-        Sink.H(GetDeleteRestriction(((ClientBase)this).GetResponseText()));
+        Sink.H(GetDeleteRestriction(this.GetResponseText()));
       }
       bool HasTags = await TrySelectAsync("/json/my_tags");
       if (HasTags) {
@@ -196,17 +196,17 @@ namespace CloudStorage {
       }
       bool HasSpaceAmount = await TrySelectAsync("/json/space_amount");
       if (HasSpaceAmount) {
-        Sink.Y(((ClientBase)this).GetResponseLong());
+        Sink.Y(this.GetResponseLong());
       }
       bool HasSpaceUsed = await TrySelectAsync("/json/space_used");
       if (HasSpaceUsed) {
-        Sink.J(((ClientBase)this).GetResponseLong());
+        Sink.J(this.GetResponseLong());
       }
     }
     internal async Task LoadEntries(System.String FolderId) {
       TextBuffer2 Request = new TextBuffer2();
       SelectPath("/json/entries");
-      int EntryCount = ((ClientBase)this).GetChildCount();
+      int EntryCount = this.GetChildCount();
       int Index;
       // Entries are numbered from 1 in the path.
       for (Index = 1; Index <= EntryCount; Index += 1) {
@@ -216,7 +216,7 @@ namespace CloudStorage {
         Q(Request.GetText(), "/type");
         // Entries of type "web_link" are skipped; all others are read, kept in dcd and reported
         // through an event.
-        if (CompareNames("web_link", ((ClientBase)this).GetResponseText()) != 0) {
+        if (CompareNames("web_link", this.GetResponseText()) != 0) {
           FileRequestOptions Entry = new FileRequestOptions();
           Entry.F(FolderId);
           await ParseResourceAsync(Request.GetText(), Entry);

@@ -49,7 +49,7 @@ private async Task<string> CreateSharedLinkAsync(string resourceId)
 this.ValidateParameter("ResourceId", resourceId, true, true, true);
 await SetFolderAsync(GetLength(resourceId) > 0 ? resourceId : "d:0", false);
 SelectPath("/json/shared_link/url");
-return ((ClientBase)this).GetResponseText();
+return this.GetResponseText();
 }
 
 private async Task RemoveMetadataAsync(string resourceId, string scope, string template)

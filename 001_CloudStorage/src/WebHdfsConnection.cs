@@ -577,7 +577,7 @@ namespace CloudStorage {
 			TextBuffer requestUrl = new TextBuffer();
 			try {
 				BuildRequestUrl(url, requestUrl);
-				((StringUtil) this).ApplyConfig(ByteArrayHelper.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
+				this.ApplyConfig(ByteArrayHelper.IsAscii(requestUrl.GetText()) ? "EncodeURL=FALSE" : "EncodeURL=TRUE");
 				SetRequestUrl(requestUrl.GetText());
 				SetPostData(data, 0, length);
 				PerformRequest(method, finish);

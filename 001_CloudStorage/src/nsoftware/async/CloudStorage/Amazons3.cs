@@ -235,7 +235,7 @@ namespace nsoftware.async.CloudStorage{
             // The getter reads through a cast of obj to ChatSession. If obj is not that type, the
             // cast throws InvalidCastException, and that is not wrapped. A null handle gives a
             // null Certificate.
-            get { try { global::CloudStorage.CertificateHandle cfg = ((global::CloudStorage.ChatSession)obj).GetSSLAcceptServerCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { global::CloudStorage.CertificateHandle cfg = obj.GetSSLAcceptServerCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
             // A null value clears the accepted certificate. Otherwise the unwrapped handle is
             // passed to obj.
             set { try { obj.SetSSLAcceptServerCert(value != null ? value.Unwrap() : null); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
@@ -263,7 +263,7 @@ namespace nsoftware.async.CloudStorage{
         public Certificate SSLCert {
             // This uses the same cast as SSLAcceptServerCert. It returns null when no client
             // certificate is set.
-            get { try { global::CloudStorage.CertificateHandle cfg = ((global::CloudStorage.ChatSession)obj).GetSSLCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { global::CloudStorage.CertificateHandle cfg = obj.GetSSLCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
             // A null value removes the client certificate for later connections.
             set { try { obj.SetSSLCert(value != null ? value.Unwrap() : null); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
         }
@@ -290,7 +290,7 @@ namespace nsoftware.async.CloudStorage{
         public Amazons3SSLProviders SSLProvider {
             // The int from obj is cast to the enum unchecked. A value with no matching member
             // still comes back as that number.
-            get { try { return (Amazons3SSLProviders) ((global::CloudStorage.ChatSession)obj).GetSSLProvider(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { return (Amazons3SSLProviders)obj.GetSSLProvider(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
             // The enum is sent as its underlying int, so the member values must stay the same as
             // the numbers obj expects.
             set { try { obj.SetSSLProvider((int) value); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
@@ -310,7 +310,7 @@ namespace nsoftware.async.CloudStorage{
         [Description("The server certificate for the last established connection.")]
         public Certificate SSLServerCert {
             // This is filled only after a connection has been made. Before that it can be null.
-            get { try { global::CloudStorage.CertificateHandle cfg = ((global::CloudStorage.ChatSession)obj).GetSSLServerCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { global::CloudStorage.CertificateHandle cfg = obj.GetSSLServerCert(); return cfg != null ? new Certificate(cfg) : null; } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
         }
 
         /// <exclude/>
@@ -336,7 +336,7 @@ namespace nsoftware.async.CloudStorage{
         public long StartByte {
             // The read goes through a cast to TransferBase, while the write calls obj directly.
             // The value is an offset in bytes. For example, 1048576 resumes after the first MiB.
-            get { try { return ((global::CloudStorage.TransferBase)obj).GetStartByte(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { return obj.GetStartByte(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
             set { try { obj.SetStartByte(value); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
         }
 
@@ -355,7 +355,7 @@ namespace nsoftware.async.CloudStorage{
         public int Timeout {
             // The read goes through the IConnectionSettings cast. The default of 60 is what the
             // designer assumes.
-            get { try { return ((global::CloudStorage.IConnectionSettings)obj).GetTimeout(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
+            get { try { return obj.GetTimeout(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
             set { try { obj.SetTimeout(value); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAmazons3Exception(ex); } }
         }
 

@@ -106,7 +106,7 @@ namespace nsoftware.async.CloudStorage {
         e.Charset = ((global::CloudStorage.CharsetHolder)(obj)).C();
         // The byte array is stored by reference without copying, so the handler sees the caller's
         // buffer.
-        e._CertEncodedB = (byte[])certEncoded;
+        e._CertEncodedB = certEncoded;
         e._CertSubject = certSubject;
         e._CertIssuer = certIssuer;
         e._Status = status;
@@ -200,7 +200,7 @@ namespace nsoftware.async.CloudStorage {
         e._PercentDone = percentDone;
         // The chunk buffer is passed by reference. A handler that keeps it may see later contents
         // if the caller reuses the buffer.
-        e._TextB = (byte[])text;
+        e._TextB = text;
         try {
           if ((invoker != null) && (invoker != System.Threading.SynchronizationContext.Current)) {
             InvokeEvent(jmn, e);
@@ -329,7 +329,7 @@ namespace nsoftware.async.CloudStorage {
     public byte[] BlobDataB {
       // Returns what obj.C() yields with no copy made here. Whether callers share the stored
       // buffer depends on obj.
-      get { try { return (byte[])((byte[])obj.C()); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
+      get { try { return obj.C(); } catch (global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }
       // Incoming bytes are cloned before they are stored, so later edits to the caller's array do
       // not alter the upload data. A null value is passed through as null.
       set { try { obj.e(value == null ? null : (byte[])value.Clone()); } catch(global::CloudStorage.ApiException ex) { throw new CloudStorageAzureblobException(ex); } }

@@ -275,7 +275,7 @@ namespace nsoftware.async.CloudStorage {
 			try {
 				// A null handle maps to a null Certificate, so "no certificate accepted" reads as
 				// null rather than as an empty object.
-				CertificateHandle _lret = ((ChatSession)obj).GetSSLAcceptServerCert();
+				CertificateHandle _lret = obj.GetSSLAcceptServerCert();
 				return _lret == null ? null : new nsoftware.async.CloudStorage.Certificate(_lret);
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
@@ -314,7 +314,7 @@ namespace nsoftware.async.CloudStorage {
 			try {
 				// Null maps to null, so with no client certificate configured this property reads
 				// as null.
-				CertificateHandle _lret = ((ChatSession)obj).GetSSLCert();
+				CertificateHandle _lret = obj.GetSSLCert();
 				return _lret == null ? null : new nsoftware.async.CloudStorage.Certificate(_lret);
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
@@ -355,7 +355,7 @@ namespace nsoftware.async.CloudStorage {
 				// The integer is cast to S3SSLProviders without validation, as with
 				// ServiceProvider. The enum numbering must match what the underlying object
 				// returns.
-				return (S3SSLProviders)((ChatSession)obj).GetSSLProvider();
+				return (S3SSLProviders)obj.GetSSLProvider();
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
 			}
@@ -389,7 +389,7 @@ namespace nsoftware.async.CloudStorage {
 			try {
 				// The value reflects the last established connection only. It is null before any
 				// connection, and it changes after each new handshake.
-				CertificateHandle _lret = ((ChatSession)obj).GetSSLServerCert();
+				CertificateHandle _lret = obj.GetSSLServerCert();
 				return _lret == null ? null : new nsoftware.async.CloudStorage.Certificate(_lret);
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
@@ -421,7 +421,7 @@ namespace nsoftware.async.CloudStorage {
 			try {
 				// The offset is a long, so resumes past 2 GB are representable. The default of 0
 				// starts the transfer at the first byte.
-				return ((TransferBase)obj).GetStartByte();
+				return obj.GetStartByte();
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
 			}
@@ -455,7 +455,7 @@ namespace nsoftware.async.CloudStorage {
 			try {
 				// The value is in seconds, with a default of 60. Per the remarks, an operation
 				// still running when it expires fails with an error.
-				return ((IConnectionSettings)obj).GetTimeout();
+				return obj.GetTimeout();
 			}catch(ApiException _ex){
 				throw new CloudStorageS3Exception(_ex);
 			}
