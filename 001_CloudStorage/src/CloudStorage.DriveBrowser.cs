@@ -491,7 +491,7 @@ namespace CloudStorage
 						}
 					}
 					this.hasNextLink = awaiter2.GetResult();
-					this.owner.SetDrivesNextLink(this.hasNextLink ? ((ClientBase)this.owner).GetResponseText() : "");
+					this.owner.SetDrivesNextLink(this.hasNextLink ? owner.GetResponseText() : "");
 				}
 				catch (Exception exception)
 				{
@@ -962,7 +962,7 @@ namespace CloudStorage
 								}
 								// An empty path is rejected here. This also makes the
 								// requestPath[0] read below safe.
-								if (((CharsetHolder)this.owner).GetLength(this.requestPath) == 0)
+								if (owner.GetLength(this.requestPath) == 0)
 								{
 									throw new ApiException(202, "RequestPath must not be empty.");
 								}
@@ -970,7 +970,7 @@ namespace CloudStorage
 								// A path that starts with the baseUrl prefix is taken as a full URL.
 								// It is used unchanged and sets completeUrl and decodeQuery. The length test comes
 								// first, so the prefix comparison never runs on a shorter string.
-								if (((CharsetHolder)this.owner).GetLength(this.requestPath) >= this.owner.baseUrl.Length() && ((CharsetHolder)this.owner).W(this.owner.baseUrl.GetText(), this.requestPath, this.owner.baseUrl.Length()) == 0)
+								if (owner.GetLength(this.requestPath) >= this.owner.baseUrl.Length() && owner.W(this.owner.baseUrl.GetText(), this.requestPath, this.owner.baseUrl.Length()) == 0)
 								{
 									this.urlBuilder.Set(this.requestPath);
 									this.owner.completeUrl = (this.owner.decodeQuery = true);
@@ -1014,7 +1014,7 @@ namespace CloudStorage
 						// IsResponseTrue() decides whether the response gets a follow-up read. ce prepares the
 						// buffer and Gs fills it. When IsResponseTrue() is false, the last awaited step is
 						// a(chunk).
-						hasQuery = ((ClientBase)this.owner).IsResponseTrue();
+						hasQuery = owner.IsResponseTrue();
 						if (hasQuery)
 						{
 							this.queryBuilder = new TextBuffer2();

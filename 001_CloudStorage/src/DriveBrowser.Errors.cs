@@ -22,7 +22,7 @@ namespace CloudStorage
         if (await this.TrySelectAsync("/json/error/code"))
           message.AppendFormat(" [%s]: ", new object[1]
           {
-            (object) this.GetResponseText()
+            this.GetResponseText()
           });
         else
           message.Append(": ");

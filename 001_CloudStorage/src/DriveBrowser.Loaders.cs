@@ -75,7 +75,7 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
           {
             if(userId.Length() > 0)
             {
-              buffer.Format("/users/%s/drive/sharedWithMe", ((object)userId.GetText()));
+              buffer.Format("/users/%s/drive/sharedWithMe", userId.GetText());
             }
             else
             { buffer.Set("/me/drive/sharedWithMe"); }
@@ -125,23 +125,23 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
           // An empty string is stored when the response has no next link, so the next call builds
           // a fresh request.
-          SetDeltaNextLink((flagB ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaNextLink((flagB ? this.GetResponseText() : ""));
 
           flagC = await TrySelectAsync("/json/@odata.deltaLink");
 
-          SetDeltaLink((flagC ? ((ClientBase)this).GetResponseText() : ""));
+          SetDeltaLink((flagC ? this.GetResponseText() : ""));
 
           break;
         case 1:
           flagD = await TrySelectAsync("/json/@odata.nextLink");
 
-          SetChildrenNextLink((flagD ? ((ClientBase)this).GetResponseText() : ""));
+          SetChildrenNextLink((flagD ? this.GetResponseText() : ""));
 
           break;
         case 2:
           flagE = await TrySelectAsync("/json/@odata.nextLink");
 
-          SetSearchNextLink((flagE ? ((ClientBase)this).GetResponseText() : ""));
+          SetSearchNextLink((flagE ? this.GetResponseText() : ""));
 
           break;
       }
@@ -160,13 +160,13 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).GetChildCount();
+      count = this.GetChildCount();
       // Elements are addressed with 1-based indexes, from 1 through the count read from
       // /json/value.
       for(index = 1;index<=count;index++)
       {
         item = new SessionInfo();
-        requestBuilder.Format("/json/value/[%d]", ((object)index));
+        requestBuilder.Format("/json/value/[%d]", index);
         await R(requestBuilder.GetText(), item);
         Gf(item);
         u(item.W(), item.x(), item.D(), item.n(), item.I(), item.b());
@@ -179,29 +179,29 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
       if(await TrySelectAsync(itemId, "/quota/deleted"))
       { target.x(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/description"))
-      { target.I(((ClientBase)this).GetResponseText()); }
+      { target.I(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/id"))
-      { target.M(((ClientBase)this).GetResponseText()); }
+      { target.M(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/name"))
-      { target.H(((ClientBase)this).GetResponseText()); }
+      { target.H(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/user/id"))
-      { target.C(((ClientBase)this).GetResponseText()); }
+      { target.C(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/user/displayName"))
-      { target.K(((ClientBase)this).GetResponseText()); }
+      { target.K(this.GetResponseText()); }
       // Group owner values are written to the same fields as user owner values, so when both are
       // present the group values are kept.
       if(await TrySelectAsync(itemId, "/owner/group/id"))
-      { target.C(((ClientBase)this).GetResponseText()); }
+      { target.C(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/owner/group/displayName"))
-      { target.K(((ClientBase)this).GetResponseText()); }
+      { target.K(this.GetResponseText()); }
       if(await TrySelectAsync(itemId, "/quota/remaining"))
       { target.a(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/quota/state"))
-      { target.p(cI(((ClientBase)this).GetResponseText())); }
+      { target.p(cI(this.GetResponseText())); }
       if(await TrySelectAsync(itemId, "/quota/total"))
       { target.T(GetResponseLong()); }
       if(await TrySelectAsync(itemId, "/driveType"))
-      { target.n(cO(((ClientBase)this).GetResponseText())); }
+      { target.n(cO(this.GetResponseText())); }
       if(await TrySelectAsync(itemId, "/quota/used"))
       { target.S(GetResponseLong()); }
     }
@@ -216,12 +216,12 @@ internal partial class DriveBrowser: ClientBase, IRemoteItem, ICertificateHolder
 
       requestBuilder = new TextBuffer2();
       SelectPath("/json/value");
-      count = ((ClientBase)this).GetChildCount();
+      count = this.GetChildCount();
       for(index = 1;index<=count;index++)
       {
         item = new ItemSink();
         // When listSharedItems is set, the item data is read from the element's remoteItem object.
-        requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), ((object)index));
+        requestBuilder.Format((listSharedItems ? "/json/value/[%d]/remoteItem" : "/json/value/[%d]"), index);
         await ReadItemAsync(requestBuilder.GetText(), item);
         Gm(item);
         FireResourceList(item.Id(), item.Name(), item.Path(), item.Description(), item.ItemType(), item.Created(), item.Modified(), item.Size(), item.ETag(), item.Deleted());

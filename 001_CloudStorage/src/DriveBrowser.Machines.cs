@@ -78,7 +78,7 @@ namespace CloudStorage {
 					for (loopIndex = 2; loopIndex >= 0; loopIndex--)
 					{
 						Sink.SelectHash(loopIndex);
-						if (((CharsetHolder)Owner).GetLength(Sink.Hash()) > 0)
+						if (Owner.GetLength(Sink.Hash()) > 0)
 							break;
 					}
 				}
@@ -112,22 +112,22 @@ namespace CloudStorage {
 					case 1:
 						hasCreatedTime = found;
 						if (hasCreatedTime)
-							Sink.SetFileSystemCreated(((ClientBase)Owner).GetResponseText());
+							Sink.SetFileSystemCreated(Owner.GetResponseText());
 						break;
 					case 2:
 						hasFolder = found;
 						if (hasFolder)
-							Sink.SetFileSystemModified(((ClientBase)Owner).GetResponseText());
+							Sink.SetFileSystemModified(Owner.GetResponseText());
 						break;
 					case 3:
 						hasCrc32 = found;
 						if (hasCrc32)
-							Sink.SetCrc32(((ClientBase)Owner).GetResponseText());
+							Sink.SetCrc32(Owner.GetResponseText());
 						break;
 					case 4:
 						hasCreated = found;
 						if (hasCreated)
-							Sink.SetCreated(((ClientBase)Owner).GetResponseText());
+							Sink.SetCreated(Owner.GetResponseText());
 						// Step 5 writes through this saved reference and then clears it, so step 4
 						// must always run before step 5.
 						sharedItem = Sink;
@@ -140,42 +140,42 @@ namespace CloudStorage {
 					case 6:
 						hasChildren = found;
 						if (hasChildren)
-							Sink.SetDescription(((ClientBase)Owner).GetResponseText());
+							Sink.SetDescription(Owner.GetResponseText());
 						break;
 					case 7:
 						hasDeleted = found;
 						if (hasDeleted)
-							Sink.SetDriveId(((ClientBase)Owner).GetResponseText());
+							Sink.SetDriveId(Owner.GetResponseText());
 						break;
 					case 8:
 						hasETag = found;
 						if (hasETag)
-							Sink.SetETag(((ClientBase)Owner).GetResponseText());
+							Sink.SetETag(Owner.GetResponseText());
 						break;
 					case 9:
 						hasId = found;
 						if (hasId)
-							Sink.SetId(((ClientBase)Owner).GetResponseText());
+							Sink.SetId(Owner.GetResponseText());
 						break;
 					case 10:
 						hasMimeType = found;
 						if (hasMimeType)
-							Sink.SetMimeType(((ClientBase)Owner).GetResponseText());
+							Sink.SetMimeType(Owner.GetResponseText());
 						break;
 					case 11:
 						hasLastModified = found;
 						if (hasLastModified)
-							Sink.SetModified(((ClientBase)Owner).GetResponseText());
+							Sink.SetModified(Owner.GetResponseText());
 						break;
 					case 12:
 						hasDescription = found;
 						if (hasDescription)
-							Sink.SetName(((ClientBase)Owner).GetResponseText());
+							Sink.SetName(Owner.GetResponseText());
 						break;
 					case 13:
 						hasId2 = found;
 						if (hasId2)
-							Sink.SetParentId(((ClientBase)Owner).GetResponseText());
+							Sink.SetParentId(Owner.GetResponseText());
 						// Clears the combined path before step 14, so an item without a parent
 						// path ends up with an empty value and never keeps one left over from an
 						// earlier item.
@@ -185,7 +185,7 @@ namespace CloudStorage {
 						hasParentPath = found;
 						if (hasParentPath)
 						{
-							pathBuilder.Set(((ClientBase)Owner).GetResponseText());
+							pathBuilder.Set(Owner.GetResponseText());
 							// Keeps only the text after the first ':' in the parent path; when
 							// there is no ':', the index is -1 + 1 = 0 and the whole path is kept.
 							Sink.SetParentPath(pathBuilder.SubstringFrom(pathBuilder.IndexOf(':') + 1));
@@ -202,12 +202,12 @@ namespace CloudStorage {
 					case 15:
 						hasParent = found;
 						if (hasParent)
-							Sink.SetQuickXor(((ClientBase)Owner).GetResponseText());
+							Sink.SetQuickXor(Owner.GetResponseText());
 						break;
 					case 16:
 						hasDrive = found;
 						if (hasDrive)
-							Sink.SetSha1(((ClientBase)Owner).GetResponseText());
+							Sink.SetSha1(Owner.GetResponseText());
 						break;
 					case 17:
 						hasSize = found;
@@ -226,7 +226,7 @@ namespace CloudStorage {
 					case 19:
 						hasCreated2 = found;
 						if (hasCreated2)
-							Sink.SetWebUrl(((ClientBase)Owner).GetResponseText());
+							Sink.SetWebUrl(Owner.GetResponseText());
 						break;
 				}
 			}
@@ -306,14 +306,14 @@ namespace CloudStorage {
 					headerBuffer.Append("\r\n");
 				// When the session is not an overwrite and the item has a non-empty K value, that
 				// value is sent as If-Match, so the request only applies to the expected version.
-				if (!isOverwrite && ((CharsetHolder)Owner).GetLength(Sink.ETag()) > 0)
+				if (!isOverwrite && Owner.GetLength(Sink.ETag()) > 0)
 					headerBuffer.AppendFormat("If-Match: %s\r\n", new object[] { Sink.ETag() });
 				if (isOverwrite)
 					Owner.X("createUploadSession", Sink.Name(), requestBuffer);
 				else
 					Owner.H("createUploadSession", "", Sink.Path(), requestBuffer);
 				Owner.Ij();
-				((ClientBase)Owner).StartNewRequest();
+				Owner.StartNewRequest();
 				await Owner.JsonBody.BeginObjectAsync();
 				await Owner.JsonBody.WriteNameAsync("item");
 				await Owner.JsonBody.BeginObjectAsync();
@@ -329,8 +329,8 @@ namespace CloudStorage {
 					{
 						await Owner.JsonBody.WriteNameAsync("fileSystemInfo");
 						await Owner.JsonBody.BeginObjectAsync();
-						await ((ClientBase)Owner).WriteJsonPropertyAsync("createdDateTime", Owner.fileSystemCreated.GetText(), 2);
-						await ((ClientBase)Owner).WriteJsonPropertyAsync("lastModifiedDateTime", Owner.fileSystemModified.GetText(), 2);
+						await Owner.WriteJsonPropertyAsync("createdDateTime", Owner.fileSystemCreated.GetText(), 2);
+						await Owner.WriteJsonPropertyAsync("lastModifiedDateTime", Owner.fileSystemModified.GetText(), 2);
 						await Owner.JsonBody.EndObjectAsync();
 					}
 				}
@@ -426,7 +426,7 @@ namespace CloudStorage {
 				Owner.AddHeader("$select", "id");
 				await Owner.SendCommandAsync(pathBuilder.GetText(), 1, "");
 				Owner.SelectPath("/json/id");
-				Buffer.Set(((ClientBase)Owner).GetResponseText());
+				Buffer.Set(Owner.GetResponseText());
 			}
 
 			void IAsyncStateMachine.SetStateMachine(IAsyncStateMachine stateMachine)

@@ -169,7 +169,7 @@ namespace CloudStorage {
 			await ResolveRootIdAsync(id);
 			X(copy ? "copy" : "", "", url);
 			Ij();
-			((ClientBase)this).StartNewRequest();
+			this.StartNewRequest();
 			await JsonBody.BeginObjectAsync();
 			await JsonBody.WriteNameAsync("parentReference");
 			await JsonBody.BeginObjectAsync();

@@ -62,16 +62,16 @@ namespace CloudStorage {
 				listener.SetIndex(capabilityFlags);
 			}
 			if (await HasJsonValue(fileId, "/createdTime")) {
-				listener.SetTitle(((ClientBase)this).ReadStringValue());
+				listener.SetTitle(this.ReadStringValue());
 			}
 			if (await HasJsonValue(fileId, "/hidden")) {
 				listener.SetValid(ReadBoolValue());
 			}
 			if (await HasJsonValue(fileId, "/id")) {
-				listener.SetSubject(((ClientBase)this).ReadStringValue());
+				listener.SetSubject(this.ReadStringValue());
 			}
 			if (await HasJsonValue(fileId, "/name")) {
-				listener.SetSummary(((ClientBase)this).ReadStringValue());
+				listener.SetSummary(this.ReadStringValue());
 			}
 			if (await HasJsonValue(fileId, "/restrictions")) {
 				TextBuffer2 restrictionRequest = new TextBuffer2();

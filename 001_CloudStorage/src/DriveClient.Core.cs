@@ -679,8 +679,8 @@ namespace CloudStorage {
                         State = state = -1;
                     }
                     awaiter.GetResult();
-                    ((ClientBase)Client).SelectPath("/json/id");
-                    result = ((ClientBase)Client).GetResponseText();
+                    Client.SelectPath("/json/id");
+                    result = Client.GetResponseText();
                 } catch (System.Exception ex) {
                     State = -2;
                     permission = null;

@@ -63,25 +63,25 @@ namespace CloudStorage{
 								break;
 							case 1:
 								hasDisplayName = found;
-								if (hasDisplayName) { permissionRecord.SetCaption(((ClientBase)client).GetResponseText()); }
+								if (hasDisplayName) { permissionRecord.SetCaption(client.GetResponseText()); }
 								break;
 							case 2:
 								hasPhotoLink = found;
-								if (hasPhotoLink) { permissionRecord.SetFooter(((ClientBase)client).GetResponseText()); }
+								if (hasPhotoLink) { permissionRecord.SetFooter(client.GetResponseText()); }
 								break;
 							case 3:
 								isDeleted = found;
-								if (isDeleted) { permissionRecord.SetNotes(((ClientBase)client).GetResponseText()); }
+								if (isDeleted) { permissionRecord.SetNotes(client.GetResponseText()); }
 								break;
 							case 4:
 								isEditable = found;
 								// The role text is converted through GetRoleLevel before it is
 								// stored.
-								if (isEditable) { permissionRecord.SetWidth(client.GetRoleLevel(((ClientBase)client).GetResponseText())); }
+								if (isEditable) { permissionRecord.SetWidth(client.GetRoleLevel(client.GetResponseText())); }
 								break;
 							case 5:
 								isDomainMember = found;
-								if (isDomainMember) { permissionRecord.SetHeight(client.GetPermissionTypeLevel(((ClientBase)client).GetResponseText())); }
+								if (isDomainMember) { permissionRecord.SetHeight(client.GetPermissionTypeLevel(client.GetResponseText())); }
 								break;
 						}
 					}
@@ -126,10 +126,10 @@ namespace CloudStorage{
 					{
 						Query = new TextBuffer2();
 						Query.Set("/json/revisions");
-						((ClientBase)Owner).SelectPath(Query.GetText());
+						Owner.SelectPath(Query.GetText());
 						// The count is read once, so items appended later are not visited; a count
 						// of zero stores nothing and raises no event.
-						RevisionCount = ((ClientBase)Owner).GetChildCount();
+						RevisionCount = Owner.GetChildCount();
 						Index = 0;
 					}
 					while (resuming || Index < RevisionCount)
@@ -245,23 +245,23 @@ namespace CloudStorage{
 						{
 							case 0:
 								HasId = found;
-								if (HasId) { Target.SetToken(((ClientBase)Owner).GetResponseText()); }
+								if (HasId) { Target.SetToken(Owner.GetResponseText()); }
 								break;
 							case 1:
 								HasMimeType = found;
-								if (HasMimeType) { Target.SetSecret(((ClientBase)Owner).GetResponseText()); }
+								if (HasMimeType) { Target.SetSecret(Owner.GetResponseText()); }
 								break;
 							case 2:
 								HasModifiedTime = found;
-								if (HasModifiedTime) { Target.SetRegion(((ClientBase)Owner).GetResponseText()); }
+								if (HasModifiedTime) { Target.SetRegion(Owner.GetResponseText()); }
 								break;
 							case 3:
 								HasOriginalFilename = found;
-								if (HasOriginalFilename) { Target.SetPrefix(((ClientBase)Owner).GetResponseText()); }
+								if (HasOriginalFilename) { Target.SetPrefix(Owner.GetResponseText()); }
 								break;
 							case 4:
 								HasMd5Checksum = found;
-								if (HasMd5Checksum) { Target.SetKey(((ClientBase)Owner).GetResponseText()); }
+								if (HasMd5Checksum) { Target.SetKey(Owner.GetResponseText()); }
 								break;
 							case 5:
 								HasSize = found;
@@ -307,8 +307,8 @@ namespace CloudStorage{
 					{
 						Query = new TextBuffer2();
 						Query.Set("/json/files");
-						((ClientBase)Owner).SelectPath(Query.GetText());
-						FileCount = ((ClientBase)Owner).GetChildCount();
+						Owner.SelectPath(Query.GetText());
+						FileCount = Owner.GetChildCount();
 						Index = 0;
 					}
 					while (resuming || Index < FileCount)

@@ -743,7 +743,7 @@ namespace CloudStorage {
       WriteInt("timeout", timeout);
       HeaderWriter.EndObject();
       var changed = false;
-      var previousTimeout = ((ITimeoutSettings)this).C();
+      var previousTimeout = this.C();
       try {
         // The timeout is raised 90 seconds above the long-poll timeout so the local request does
         // not give up before the server answers. For example, a timeout of 120 waits up to 210

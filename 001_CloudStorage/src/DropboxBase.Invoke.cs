@@ -10,7 +10,7 @@ namespace CloudStorage {
             TextBuffer2 paramsBuilder = new TextBuffer2();
             this.ValidateResource("Resource", Path, true, true, true, false, true, paramsBuilder);
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
 
             // A stored cursor takes precedence, so a follow-up call continues the earlier listing
             // and ignores the path.
@@ -74,14 +74,14 @@ namespace CloudStorage {
             // The revision text is normalized before it is sent as "rev".
             idBuilder.Normalize(4);
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
             await this.jsonWriter.WriteStartObjectAsync();
             await this.WriteStringAsync("rev", idBuilder.GetText());
             await this.WriteStringAsync("path", pathBuilder.GetText());
             await this.jsonWriter.WriteEndObjectAsync();
 
             await this.SendCommandAsync("https://api.dropboxapi.com/2/files/restore", 2, this.jsonWriter.ToJson());
-            ((ClientBase)this).SelectPath("/json/id");
+            this.SelectPath("/json/id");
             // Returns the id field of the restored file's metadata from the response.
             return this.ReadText();
         }
@@ -91,7 +91,7 @@ namespace CloudStorage {
             // An empty URL is rejected before any request state is reset.
             this.CheckNotEmpty(Url, "Invalid value provided for SharedLink.");
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
             await this.jsonWriter.WriteStartObjectAsync();
             await this.WriteStringAsync("url", Url);
             await this.jsonWriter.WriteEndObjectAsync();
@@ -144,7 +144,7 @@ namespace CloudStorage {
             await this.StartUploadAsync(this.responseTarget, false);
             // The response body is read into a buffer and passed on only when the client says a
             // body should be read.
-            if (((ClientBase)this).ShouldReadBody())
+            if (this.ShouldReadBody())
             {
                 TextBuffer2 bodyBuilder = new TextBuffer2();
                 this.ReadBodyText(bodyBuilder);

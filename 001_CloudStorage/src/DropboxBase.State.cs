@@ -19,7 +19,7 @@ namespace CloudStorage {
                 throw new ApiException(202, "NextChangeMarker must be populated before calling this method.");
             }
 
-            ((ClientBase)this).ResetRequest();
+            this.ResetRequest();
             await this.jsonWriter.WriteStartObjectAsync();
             await this.WriteStringAsync("cursor", this.nextChangeMarker.GetText());
             await this.WriteIntAsync("timeout", TimeoutSeconds);
@@ -29,7 +29,7 @@ namespace CloudStorage {
 
             // The connection timeout is raised for this call only and restored in finally, even
             // when the request throws.
-            int savedTimeout = ((IConnectionSettings)this).GetTimeout();
+            int savedTimeout = this.GetTimeout();
             try
             {
                 // The extra 90 seconds keep the client from timing out before the server finishes
@@ -60,7 +60,7 @@ namespace CloudStorage {
             {
                 modeBuilder.SetText("update");
             }
-            else if (!this.autoRename && ((TransferBase)this).Overwrite)
+            else if (!this.autoRename && this.Overwrite)
             {
                 modeBuilder.SetText("overwrite");
             }
@@ -76,7 +76,7 @@ namespace CloudStorage {
 
             await this.UploadAsync(resourceBuilder.GetText(), modeBuilder.GetText());
 
-            ((ClientBase)this).SelectPath("/json/id");
+            this.SelectPath("/json/id");
             return this.ReadText();
         }
     }

@@ -15,7 +15,7 @@ namespace CloudStorage
             TextBuffer2 modeText = new TextBuffer2();
             bool isContinuation = false;
 
-            ((ClientBase)this).StartNewRequest();
+            this.StartNewRequest();
             await JsonBody.BeginObjectAsync();
             switch (mode)
             {
@@ -52,9 +52,9 @@ namespace CloudStorage
                         else
                         {
                             await WriteJsonStringAsync("path", path);
-                            await ((ClientBase)this).WriteJsonBooleanAsync("recursive", recurseSubfolders);
-                            await ((ClientBase)this).WriteJsonBooleanAsync("include_deleted", N);
-                            await ((ClientBase)this).WriteJsonBooleanAsync("include_mounted_folders", includeMounted);
+                            await this.WriteJsonBooleanAsync("recursive", recurseSubfolders);
+                            await this.WriteJsonBooleanAsync("include_deleted", N);
+                            await this.WriteJsonBooleanAsync("include_mounted_folders", includeMounted);
                             // A limit of zero or less leaves the page size to the service.
                             if (maxResults > 0)
                             {
@@ -99,7 +99,7 @@ namespace CloudStorage
                             await WriteJsonPropertyAsync("path", path, 2);
                             FormatEntryState(searchMode, modeText);
                             await WriteJsonStringAsync("file_status", modeText.GetText());
-                            await ((ClientBase)this).WriteJsonBooleanAsync("filename_only", filenameOnly);
+                            await this.WriteJsonBooleanAsync("filename_only", filenameOnly);
                             // Categories and extensions arrive as comma-separated text and are
                             // split into arrays; the same list is reused for both.
                             ParseValues(fileCategories.GetText(), ",", values);

@@ -134,7 +134,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
   public async System.Threading.Tasks.Task UploadFileAsync(string sourcePath, string targetPath) {
     // Resuming from a non-zero start byte needs an existing session id. Failing here stops a new
     // file from being uploaded partway.
-    if (AutoCloseFlag && ((TransferBase)this).StartByte > 0 && uploadSessionId.Length() == 0)
+    if (AutoCloseFlag && this.StartByte > 0 && uploadSessionId.Length() == 0)
       throw new ApiException(609, "UploadSessionId must be set before attempting to resume an upload.");
 
     ValidateLocalFileReadable();

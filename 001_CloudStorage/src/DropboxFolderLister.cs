@@ -608,7 +608,7 @@ namespace CloudStorage {
             this.state = -1;
           }
           pending.GetResult();
-          ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+          owner.SelectPath("/json/metadata/id");
           result = this.owner.GetResponseText();
         }
         catch (System.Exception ex)
@@ -694,7 +694,7 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).SelectPath("/json/metadata/id");
+        owner.SelectPath("/json/metadata/id");
         result = this.owner.GetResponseText();
         return true;
       }
@@ -713,14 +713,14 @@ namespace CloudStorage {
             this.owner.ValidatePath("NewFolderPath", this.folderPath, true, true, false, false, false, this.pathRequest);
             return this.owner.BuildRequestAsync(this.pathRequest);
           case 1:
-            ((ClientBase)this.owner).StartNewRequest();
+            owner.StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 2:
             return this.owner.WriteJsonStringAsync("path", this.pathRequest.GetText());
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
-            return ((ClientBase)this.owner).WriteJsonBooleanAsync("autorename", this.owner.includeDeleted);
+            return owner.WriteJsonBooleanAsync("autorename", this.owner.includeDeleted);
           case 4:
             return this.owner.JsonBody.EndObjectAsync();
           default:
@@ -791,7 +791,7 @@ namespace CloudStorage {
             return false;
           }
         }
-        ((ClientBase)this.owner).SelectPath("/json/url");
+        owner.SelectPath("/json/url");
         result = this.owner.GetResponseText();
         return true;
       }
@@ -810,7 +810,7 @@ namespace CloudStorage {
             // Visibility 2 needs a password. The check runs right after path validation and before
             // any body step, so error 202 leaves nothing sent.
             if ((this.owner.createLinkVisibility == 2) && (this.owner.createLinkPassword.Length() == 0)) throw new ApiException(202, "Must set CreateLinkPassword before calling this method when CreateLinkVisibility is set to 2.");
-            ((ClientBase)this.owner).StartNewRequest();
+            owner.StartNewRequest();
             return this.owner.JsonBody.BeginObjectAsync();
           case 1:
             return this.owner.WriteJsonStringAsync("path", this.linkRequest.GetText());

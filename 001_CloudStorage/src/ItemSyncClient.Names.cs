@@ -124,7 +124,7 @@ namespace CloudStorage {
       }
       if (UploadStream == null) return false;
       System.IO.MemoryStream copy = new System.IO.MemoryStream();
-      await ((System.IO.Stream)UploadStream).CopyToAsync(copy);
+      await UploadStream.CopyToAsync(copy);
       bodyBuffer.Load(copy.ToArray());
       return true;
     }

@@ -74,7 +74,7 @@ namespace CloudStorage {
 			await a(bodyBuffer, false);
 			// The response text is passed on through a fresh buffer only when this check passes;
 			// otherwise nothing beyond the body read is done.
-			if (((ClientBase)this).IsResponseTrue())
+			if (this.IsResponseTrue())
 			{
 				TextBuffer2 buffer = new TextBuffer2();
 				ce(buffer);

@@ -82,7 +82,7 @@ namespace CloudStorage
                     SetRequestBody(textEncoder.Encode(body.Value()));
                     break;
                 case 18:
-                    ((ClientBase)this).ResetJsonWriter();
+                    this.ResetJsonWriter();
                     await jsonWriter.BeginObjectAsync();
                     // Empty fields are left out of the object rather than sent as empty strings.
                     if (firstName.Length() != 0)
@@ -190,15 +190,15 @@ namespace CloudStorage
             {
                 if (method.Matches("GET"))
                 {
-                    await ((HttpRequestSender)this).SendGetAsync(path);
+                    await this.SendGetAsync(path);
                 }
                 else if (method.Matches("POST"))
                 {
-                    await ((HttpRequestSender)this).SendPostAsync(path);
+                    await this.SendPostAsync(path);
                 }
                 else if (method.Matches("PUT"))
                 {
-                    await ((HttpRequestSender)this).SendPutAsync(path);
+                    await this.SendPutAsync(path);
                 }
                 else if (method.Matches("DELETE"))
                 {
@@ -213,13 +213,13 @@ namespace CloudStorage
                     // PATCH goes through the PUT sender with the method name overridden. The
                     // finally block clears the override so later requests are not sent as PATCH.
                     SetCustomMethod("PATCH");
-                    await ((HttpRequestSender)this).SendPutAsync(path);
+                    await this.SendPutAsync(path);
                 }
             }
             catch (ApiException ex)
             {
                 TextBuffer2 message = new TextBuffer2();
-                ((ClientBase)this).ClearError();
+                this.ClearError();
                 ReadResponseBody(body);
                 contentType.Assign(GetResponseContentType());
                 if (body.Length() != 0)
@@ -318,7 +318,7 @@ namespace CloudStorage
             bool exists = await TryReadAsync(key);
             if (exists)
             {
-                output.Assign(((ClientBase)this).GetResponseText());
+                output.Assign(this.GetResponseText());
             }
         }
 

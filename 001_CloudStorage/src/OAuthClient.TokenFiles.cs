@@ -9,7 +9,7 @@ namespace CloudStorage {
     /// </summary>
     internal async System.Threading.Tasks.Task LockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
-      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
+      long deadline = MonotonicClock.NowMilliseconds() + 2000;
       string lockError = null;
       // Each pass is followed by an awaited pause, so other work can run while the lock is
       // contended.
@@ -54,7 +54,7 @@ namespace CloudStorage {
     internal async System.Threading.Tasks.Task UnlockFileAsync(string filePath) {
       string lockFilePath = filePath + ".lock";
       string unlockError = null;
-      long deadline = MonotonicClock.NowMilliseconds() + (long)2000;
+      long deadline = MonotonicClock.NowMilliseconds() + 2000;
       while (MonotonicClock.NowMilliseconds() < deadline) {
         FileInfo lockFile = new FileInfo(lockFilePath);
         if (!lockFile.Y()) {

@@ -13,7 +13,7 @@ namespace CloudStorage
 			int pos;
 			string markup = null;
 
-			if (this.CachedTokenSource != null && !((object)CollectionUtil.CurrentContext() == (object)this.CachedTokenSource))
+			if (this.CachedTokenSource != null && !(CollectionUtil.CurrentContext() == CachedTokenSource))
 			{
 				this.CleanupHandler.Enqueue(connectionId, request);
 				this.WaitUntilComplete();

@@ -519,7 +519,7 @@ httpMethod.Set("GET");
 }else{
 throw new ServiceException(202,"Invalid HTTP Method.");
 }
-if(((StringUtil)this).LengthOf(path)==0)throw new ServiceException(202,"RequestPath must not be empty.");
+if(this.LengthOf(path)==0)throw new ServiceException(202,"RequestPath must not be empty.");
 requestPath.Set(path);
 requestBody.SetText(body);
 // The raw response is delivered as data first and then parsed as JSON only when its content type
@@ -626,7 +626,7 @@ message.Format("Can't find id: \"%s\" in the list.",new object[]{id});
 throw new ServiceException(202,message.ToText());
 }
 private SearchItem FindItem(string id){
-if(((StringUtil)this).LengthOf(id)==0)return null;else{
+if(this.LengthOf(id)==0)return null;else{
 for(int i=0;i<items.Count;i++){
 SearchItem item=(SearchItem)items[i];
 if(Compare(id,item.GetId())==0)return item;
@@ -635,7 +635,7 @@ return null;
 }
 }
 private ShareLink FindLink(string id){
-if(((StringUtil)this).LengthOf(id)==0)return null;else{
+if(this.LengthOf(id)==0)return null;else{
 for(int i=0;i<links.Count;i++){
 ShareLink link=(ShareLink)links[i];
 if(Compare(id,link.GetId())==0)return link;
@@ -996,7 +996,7 @@ int queryStart;
 if(operation==8){
 // Chunk requests go to the chunk URI when one is known, otherwise to the single upload URI
 // returned by operation 7. Custom parameters are not added to these URLs.
-if(((StringUtil)this).LengthOf(chunkUri.ToText())!=0){
+if(this.LengthOf(chunkUri.ToText())!=0){
 url.Set(chunkUri.ToText());
 }else{
 url.Set(uploadUri.ToText());
@@ -1113,7 +1113,7 @@ case 18:
 url.Append("/Users([USERID])");
 break;
 case 19:
-if(((StringUtil)this).LengthOf(userEmail.ToText())==0){
+if(this.LengthOf(userEmail.ToText())==0){
 url.Append("/Users([USERID])");
 }else{
 url.Append("/Users");
@@ -1429,7 +1429,7 @@ try{
 try{
 // PATCH is sent as PUT with a method override. The override is cleared in the finally block so
 // later requests do not inherit it.
-if(method.Is("GET"))((IAuthorizer)this).SendGet(url);else if(method.Is("POST"))((IAuthorizer)this).SendPost(url);else if(method.Is("PUT"))SendPut(url);else if(method.Is("DELETE"))((IAuthorizer)this).SendDelete(url);else if(method.Is("HEAD"))this.SendHead(url);else if(method.Is("PATCH")){
+if(method.Is("GET")) this.SendGet(url);else if(method.Is("POST")) this.SendPost(url);else if(method.Is("PUT"))SendPut(url);else if(method.Is("DELETE")) this.SendDelete(url);else if(method.Is("HEAD"))this.SendHead(url);else if(method.Is("PATCH")){
 SetMethodOverride("PATCH");
 SendPut(url);
 }
@@ -1542,12 +1542,12 @@ requestBody.Append("\",\r\n\"Body\":\"");
 requestBody.Append(ItemSyncClient.EscapeJson(emailBody.ToText()));
 requestBody.Append("\",\r\n");
 }
-if(((StringUtil)this).LengthOf(link.GetTitle())!=0){
+if(this.LengthOf(link.GetTitle())!=0){
 requestBody.Append("\"Title\":\"");
 requestBody.Append(ItemSyncClient.EscapeJson(link.GetTitle()));
 requestBody.Append("\",\r\n");
 }
-if(((StringUtil)this).LengthOf(link.GetExpirationDate())!=0){
+if(this.LengthOf(link.GetExpirationDate())!=0){
 requestBody.Append("\"ExpirationDate\":\"");
 requestBody.Append(link.GetExpirationDate());
 requestBody.Append("\",\r\n");

@@ -89,7 +89,7 @@ namespace CloudStorage {
       RangeHeader.Clear();
       ExtraBuffer.Clear();
       TempPathBuffer.Clear();
-      await ((CharsetHolder)this).J("AlwaysFireStartTransfer=True");
+      await this.J("AlwaysFireStartTransfer=True");
       AllowTransferEventOnly = false;
       awn.SetCharset("utf-8");
       awn.SetName("utf-8");
@@ -418,11 +418,11 @@ namespace CloudStorage {
           }
           else if (fileName.Length > 0) {
             fileStream = new FileUploadStream(fileName);
-            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+            hash = CachedHash.ComputeHash(fileStream);
           }
           else if (UploadStream != null) {
             long position = GetUploadPosition();
-            hash = CachedHash.ComputeHash((System.IO.Stream)UploadStream);
+            hash = CachedHash.ComputeHash(UploadStream);
             SeekUploadStream(position);
             if (closeStream) {
               UploadStream.CloseStream();
@@ -431,7 +431,7 @@ namespace CloudStorage {
           }
           else if (LocalFileStore.uz() > 0) {
             fileStream = new FileUploadStream(this.GetLocalFilePath());
-            hash = CachedHash.ComputeHash((System.IO.Stream)fileStream);
+            hash = CachedHash.ComputeHash(fileStream);
           }
           else {
             hash = CachedHash.ComputeHash(fallback.GetBuffer(), 0, fallback.GetLength());
@@ -539,7 +539,7 @@ namespace CloudStorage {
         }
 
         if (inputStream != null) {
-          closeInput = ((ChatSession)this).eo();
+          closeInput = this.eo();
           input = inputStream;
         }
         else if (data != null && data.GetLength() > 0) {
@@ -603,7 +603,7 @@ namespace CloudStorage {
         if (encrypt) transform = cryptor.CreateEncryptor(); else transform = cryptor.CreateDecryptor();
       }
       catch (CryptographicException ex) {
-        throw new ApiException((System.Exception)ex);
+        throw new ApiException(ex);
       }
 
       try {
@@ -666,7 +666,7 @@ namespace CloudStorage {
             input = null;
           }
           if (closeOutput && output != null) {
-            if ((object)output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
+            if (output is ByteBuffer3 && !encrypt && GetLength(GetLocalFilePath()) == 0) {
               data.Load(((ByteBuffer3)(object)output).ToArray());
             }
             output.CloseStream();
@@ -680,7 +680,7 @@ namespace CloudStorage {
     }
 
     private void FinishDecryption(IAuthMethod stream) {
-      if (stream != null && (object)stream is CryptoWrapperStream && !((ChatSession)this).eo()) {
+      if (stream != null && stream is CryptoWrapperStream && !this.eo()) {
         try {
           stream.Flush();
         }
@@ -875,7 +875,7 @@ namespace CloudStorage {
       }
       ApplyDataLimit(true);
       if (decrypt && IsEncryptionConfigured()) {
-        if (DownloadStream != null) base.W((IAuthMethod)new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
+        if (DownloadStream != null) base.W(new CryptoWrapperStream(DownloadStream, CreateDecryptor()));
         else {
           if (DownloadTempFile.Length() == 0) {
             if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-"))
@@ -916,7 +916,7 @@ namespace CloudStorage {
 
     protected internal async System.Threading.Tasks.Task<bool> CanSkipUploadAsync(string remotePath) {
       if (GetLength(remotePath) > 0) {
-        ((FormUploader)this).U(remotePath);
+        this.U(remotePath);
         return false;
       }
       if (UploadStream != null) {
@@ -924,7 +924,7 @@ namespace CloudStorage {
         return false;
       }
       if (LocalFileStore.uz() > 0) {
-        ((FormUploader)this).U(this.GetLocalFilePath());
+        this.U(this.GetLocalFilePath());
         return false;
       }
       return true;
@@ -1005,7 +1005,7 @@ namespace CloudStorage {
           try {
             ByteBuffer2 chunk = new ByteBuffer2();
             while (StartByte < totalLength) {
-              await ReadChunkAsync(ownsFile ? (IAuthMethod)fileStream : UploadStream, data, ownsFile, totalLength, chunk);
+              await ReadChunkAsync(ownsFile ? fileStream : UploadStream, data, ownsFile, totalLength, chunk);
               await SendFragmentAsync(chunk, totalLength);
               FragmentIndex++;
               bool[] aborted = new bool[1];
@@ -1033,7 +1033,7 @@ namespace CloudStorage {
 
       StartByte = 0L;
       FragmentIndex = FragmentCount = 0;
-      if (UploadStream != null && ((ChatSession)this).eo()) {
+      if (UploadStream != null && this.eo()) {
         try {
           UploadStream.CloseStream();
         }
@@ -1061,7 +1061,7 @@ namespace CloudStorage {
         if (ProgressTotal == 0L && (ProgressState == 2 || ProgressState == 4)) return 100; else return 0;
       }
       else if (done == ProgressTotal) return 100;
-      else return (int)((double)done / (double)ProgressTotal * 100d);
+      else return (int)(done / (double)ProgressTotal * 100d);
     }
 
     protected internal void BeginProgress(long total) {
@@ -1200,10 +1200,10 @@ namespace CloudStorage {
       RequestHeaders.Clear();
       AdditionalHeaders.Clear();
       base.a("");
-      ((FormUploader)this).U("");
+      this.U("");
       IAuthMethod stream = x();
-      base.W((IAuthMethod)null);
-      base.Y((IAuthMethod)null);
+      base.W(null);
+      base.Y(null);
       FinishDecryption(stream);
     }
 

@@ -452,7 +452,7 @@ namespace CloudStorage {
             if (this.GetLength(key) == 0) return null; else {
                 for (int index = 0; index < previewEntries.Count; index++) {
                     UploadPlan entry = (UploadPlan)previewEntries[index];
-                    if (!(CompareNames(key, entry.g()) != 0 && ((CharsetHolder)this).CompareNamesExact(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
+                    if (!(CompareNames(key, entry.g()) != 0 && this.CompareNamesExact(key, entry.GetBody()) != 0) || CompareNames(key, entry.b()) == 0) return entry;
                 }
                 return null;
             }

@@ -436,14 +436,14 @@ namespace nsoftware.@async.CloudStorage {
 					// The enum values are cast straight to and from the integer stored by the
 					// transfer base, so the enum's numeric values must stay in step with that
 					// integer.
-					return (SharefileEncryptionAlgorithms)((TransferBase)obj).GetEncryptionAlgorithm();
+					return (SharefileEncryptionAlgorithms)obj.GetEncryptionAlgorithm();
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
 
 			set {
 				try {
-					((TransferBase)obj).SetEncryptionAlgorithm((int)value);
+					obj.SetEncryptionAlgorithm((int)value);
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
@@ -602,7 +602,7 @@ namespace nsoftware.@async.CloudStorage {
 		public string LocalFile {
 			get {
 				try {
-					return ((TransferBase)obj).GetLocalFile();
+					return obj.GetLocalFile();
 				}
 				catch (ApiException ex) { throw new CloudStorageSharefileException(ex); }
 			}
