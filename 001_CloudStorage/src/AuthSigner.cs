@@ -492,7 +492,7 @@ namespace CloudStorage
 					{
 						NameValuePair temp = (NameValuePair)headers[k];
 						headers.RemoveAt(k);
-						headers.Insert((object)temp, k - 1);
+						headers.Insert(temp, k - 1);
 						swapped = true;
 					}
 				}

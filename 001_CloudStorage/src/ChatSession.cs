@@ -217,7 +217,7 @@ namespace CloudStorage {
         public async Task TransferStreamAsync(IAuthMethod stream, bool closeStream) {
             try {
                 try {
-                    if (!connection.IsBlocking() && ((IConnectionSettings)this).GetTimeout() == 0) {
+                    if (!connection.IsBlocking() && this.GetTimeout() == 0) {
                         throw new ApiException(702, "This operation cannot be performed in a non-blocking manner.");
                     }
 
@@ -245,7 +245,7 @@ namespace CloudStorage {
                         if (wasBlocking) {
                             timerStart = 0L;
                             if (timeoutExpired) {
-                                ((IConnectionSettings)this).Interrupt();
+                                this.Interrupt();
                             }
                         }
                     }
@@ -288,7 +288,7 @@ namespace CloudStorage {
                 if (wasConnected) {
                     timerStart = 0L;
                     if (timeoutExpired) {
-                        ((IConnectionSettings)this).Interrupt();
+                        this.Interrupt();
                     }
                 }
             }

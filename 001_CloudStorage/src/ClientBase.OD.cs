@@ -28,7 +28,7 @@ namespace CloudStorage {
 			return true;
 		}
 		/// <summary>Compares the first count characters of a and b; 0 when equal.</summary>
-		public int CompareStart(string a, string b, int count) { return ((CharsetHolder)this).W(a, b, count); }
+		public int CompareStart(string a, string b, int count) { return this.W(a, b, count); }
 		/// <summary>The selected JSON value as a number.</summary>
 		public int GetResponseInt() { return (int)GetResponseLong(); }
 		/// <summary>Drops the parsed response.</summary>

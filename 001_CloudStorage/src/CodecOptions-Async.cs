@@ -260,7 +260,7 @@ namespace CloudStorage
 					byte CurrentByte = Buffer[BufferIndex];
 					if (CurrentByte >= 32 && CurrentByte < 128 && SafeTable[CurrentByte - 32])
 					{
-						Output.Write((int)CurrentByte);
+						Output.Write(CurrentByte);
 					}
 					else
 					{

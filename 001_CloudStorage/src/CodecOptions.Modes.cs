@@ -114,7 +114,7 @@ namespace CloudStorage {
                     if (this.Source == null) {
                         if (this.outputFileName.Length>0 && new FileInfo(this.outputFileName).Y()) {
                             try {
-                                this.Source = (IAuthMethod)new BufferedFileStream((System.IO.Stream)new FileUploadStream(this.outputFileName));
+                                this.Source = new BufferedFileStream(new FileUploadStream(this.outputFileName));
                             } catch (System.IO.FileNotFoundException) {
                                 throw new ApiException(4, "Cannot open file \"" + this.outputFileName + "\".");
                             }

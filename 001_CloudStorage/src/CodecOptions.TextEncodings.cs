@@ -606,7 +606,7 @@ namespace CloudStorage {
                 ByteArraySource source = new ByteArraySource(pending.ToArray());
                 ByteArrayTarget target = new ByteArrayTarget();
                 target.WriteLowByte(shift[0]);
-                this.WriteBase64((IAuthMethod)source, (IAuthMethod)target, false, false, false);
+                this.WriteBase64(source, target, false, false, false);
                 target.WriteLowByte(shift[1]);
                 byte[] encoded = target.r();
                 // modified UTF-7 uses ',' in place of '/'
@@ -699,7 +699,7 @@ namespace CloudStorage {
         private byte[] ComputeKeyedHash(string algorithm) {
             System.Security.Cryptography.KeyedHashAlgorithm hmac = HashFactory.Z(algorithm);
             HashFactory.K(hmac, hmacKey);
-            byte[] hash = hmac.ComputeHash((System.IO.Stream)Source);
+            byte[] hash = hmac.ComputeHash(Source);
             return hash;
         }
 
@@ -1002,7 +1002,7 @@ namespace CloudStorage {
                     value = Source.ReadByte();
                     ReportProgress();
                 } catch (System.IO.IOException ex) {
-                    throw new ApiException((System.Exception)ex);
+                    throw new ApiException(ex);
                 }
                 if (value == -1) {
                     trailer = StringUtil2.RawText(line, 0, length);

@@ -44,7 +44,7 @@ namespace CloudStorage {
 
 		public int VX() { return logLevel; }
 		/// <summary>Clears the error kept from an earlier operation.</summary>
-		public void Vt() { SetPendingError((Exception)null); }
+		public void Vt() { SetPendingError(null); }
 		/// <summary>Sets the remote host: the name that a connect gives (while the socket is closed), then the address
 		/// that each datagram comes from.</summary>
 		public void jV(string host) {

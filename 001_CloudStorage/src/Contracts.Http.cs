@@ -77,7 +77,7 @@ namespace CloudStorage {
 		void ChatSession.IListener.u() { ListenerOf(owner)?.u(); }
 		void ChatSession.IListener.q(byte[] data, bool endOfLine) { AsyncHelper.RunSync(OnDataInAsync(data, endOfLine)); }
 		void ChatSession.IListener.Log(int level, string message, string logType) { FireLog(level, message, logType); }
-		private ChatSession.IListener ListenerOf(object target) { return target == (object)this ? null : target as ChatSession.IListener; }
+		private ChatSession.IListener ListenerOf(object target) { return target == this ? null : target as ChatSession.IListener; }
 		/// <summary>Data in (a line without its terminator in line mode).</summary>
 		protected internal virtual Task OnDataInAsync(byte[] data, bool endOfLine) {
 			ListenerOf(owner)?.q(data, endOfLine);
@@ -358,11 +358,11 @@ namespace CloudStorage {
 		/// <summary>A hash algorithm by name; kind 1 the managed one, 2 the FIPS (CNG) one, 3 the platform's (CSP).</summary>
 		public static HashAlgorithm CreateHash(string name, int kind) {
 			switch ((name ?? "").Replace("-", "").ToLowerInvariant()) {
-				case "md5": return kind == 2 ? (HashAlgorithm)new MD5Cng() : new MD5CryptoServiceProvider();
-				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : (HashAlgorithm)new SHA1Managed();
-				case "sha256": return kind == 2 ? new SHA256Cng() : kind == 3 ? new SHA256CryptoServiceProvider() : (HashAlgorithm)new SHA256Managed();
-				case "sha384": return kind == 2 ? new SHA384Cng() : kind == 3 ? new SHA384CryptoServiceProvider() : (HashAlgorithm)new SHA384Managed();
-				case "sha512": return kind == 2 ? new SHA512Cng() : kind == 3 ? new SHA512CryptoServiceProvider() : (HashAlgorithm)new SHA512Managed();
+				case "md5": return kind == 2 ? new MD5Cng() : new MD5CryptoServiceProvider();
+				case "sha1": return kind == 2 ? new SHA1Cng() : kind == 3 ? new SHA1CryptoServiceProvider() : new SHA1Managed();
+				case "sha256": return kind == 2 ? new SHA256Cng() : kind == 3 ? new SHA256CryptoServiceProvider() : new SHA256Managed();
+				case "sha384": return kind == 2 ? new SHA384Cng() : kind == 3 ? new SHA384CryptoServiceProvider() : new SHA384Managed();
+				case "sha512": return kind == 2 ? new SHA512Cng() : kind == 3 ? new SHA512CryptoServiceProvider() : new SHA512Managed();
 				default: throw new CryptographicException("Unsupported hash algorithm: " + name);
 			}
 		}

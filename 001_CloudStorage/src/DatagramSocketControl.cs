@@ -417,7 +417,7 @@ namespace CloudStorage
 		
 		internal async Task SendStringAsync(string text)
 		{
-			await SendBufferAsync(ByteEncoder.GetBytes(text, ((CharsetHolder)this).GetCharset()));
+			await SendBufferAsync(ByteEncoder.GetBytes(text, this.GetCharset()));
 		}
 		
 		internal virtual int GetTimeToLive()

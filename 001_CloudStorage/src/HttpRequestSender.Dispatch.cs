@@ -163,7 +163,7 @@ namespace CloudStorage {
           bool bCloseSource = false;
           string sourceType = "";
           if (PostDataCompression.IsEnabled()) {
-            ef = (System.IO.Stream)await CompressPostDataAsync();
+            ef = await CompressPostDataAsync();
             bCloseSource = true;
             sourceType = "DeflateStream";
           } else {

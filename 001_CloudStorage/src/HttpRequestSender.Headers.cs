@@ -205,27 +205,27 @@ return header.GetText();
 public async Task<ObjectList2>  I(String httpMethod)
 {
 ObjectList2 headers = new ObjectList2();
-headers.Add((object)":method");
-headers.Add((object)httpMethod.ToUpper(System.Globalization.CultureInfo.InvariantCulture));
-headers.Add((object)":scheme");
-headers.Add((object)fox);
-headers.Add((object)":path");
+headers.Add(":method");
+headers.Add(httpMethod.ToUpper(System.Globalization.CultureInfo.InvariantCulture));
+headers.Add(":scheme");
+headers.Add(fox);
+headers.Add(":path");
 if (frb)
     {
-headers.Add((object)fow);
+headers.Add(fow);
 }
 else
     {
-headers.Add((object)foz);
+headers.Add(foz);
 }
-headers.Add((object)":authority");
+headers.Add(":authority");
 if (fqh == 80)
     {
-headers.Add((object)foy);
+headers.Add(foy);
 }
 else
     {
-headers.Add((object)String.Concat(foy, ":", fqh.ToString()));
+headers.Add(String.Concat(foy, ":", fqh.ToString()));
 }
 c = await Ln(httpMethod);
 // HTTP/2 takes its headers from the HTTP/1 text built without the request line, so both forms stay
@@ -242,8 +242,8 @@ string headerValue = line.Substring(colonIndex + 1).Trim();
 // Host is dropped because :authority carries it.
 if (! StringUtil2.EqualsIgnoreCase(headerName, "Host"))
     {
-headers.Add((object)headerName);
-headers.Add((object)headerValue);
+headers.Add(headerName);
+headers.Add(headerValue);
 }
     }
 }

@@ -141,16 +141,16 @@ namespace CloudStorage
 			await this.l(request);
 			if (request != null)
 			{
-				((FormUploader)this).k = "";
+				this.k = "";
 			}
 		}
 
 		public async Task ExecuteRequestAsync(IAuthMethod request)
 		{
-			((FormUploader)this).r(request);
+			this.r(request);
 			if (request != null)
 			{
-				((FormUploader)this).j = "";
+				this.j = "";
 			}
 		}
 
@@ -170,7 +170,7 @@ namespace CloudStorage
 			this.ApplyProxyAuth();
 			this.ValidateHttpVersion(this.httpVersion);
 			this.responseBody = this.httpVersion;
-			((ChatSession)this).g("");
+			this.g("");
 			this.boundary = "";
 			this.proxyAuthenticate = "";
 			// If already connected, the request is only logged and BeginRequest is skipped.
@@ -203,12 +203,12 @@ namespace CloudStorage
 				{
 					while (this.IsConnected() && ((WriteQueueStream)this.uploadStream).GetQueuedBytes() > 0L)
 					{
-						await ((ConnectionBase)this.Connection).a();
+						await Connection.a();
 					}
 					// A zero-length chunk followed by a blank line terminates an HTTP/1.1 chunked
 					// body.
-					await ((FormUploader)this).p("0\r\n\r\n", 1);
-					await ((ConnectionBase)this.Connection).a();
+					await this.p("0\r\n\r\n", 1);
+					await Connection.a();
 					await this.HandleErrorAsync(null);
 					this.@or(false);
 					await this.f(false, false);

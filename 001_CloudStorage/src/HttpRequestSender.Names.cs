@@ -146,7 +146,7 @@ namespace CloudStorage {
 		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
 		private ContentDecoder PostDataCompression { get { return chunkReader; } }
 		private IAuthMethod UploadStream { get { return uploadStream; } }
-		private bool CloseStreamAfterTransfer { get { return ((ChatSession)this).AutoCloseStreams; } }
+		private bool CloseStreamAfterTransfer { get { return this.AutoCloseStreams; } }
 		private string AttachedFile { get { return base.k; } }
 		private long BytesUploaded { get { return ggu; } set { ggu = value; } }
 		private TransferCounter[] TransferStats { get { return transferCounters; } }
@@ -284,7 +284,7 @@ namespace CloudStorage {
 		/// <summary>The security protocol bits of the SSLEnabledProtocols setting (0: the platform's own choice).</summary>
 		private int GetSecurityProtocols() {
 			try {
-				return int.Parse(((CharsetHolder)this).J("SSLEnabledProtocols").GetAwaiter().GetResult().Trim());
+				return int.Parse(this.J("SSLEnabledProtocols").GetAwaiter().GetResult().Trim());
 			} catch (Exception) {
 				return 0;
 			}
@@ -436,7 +436,7 @@ namespace CloudStorage {
 			}
 		}
 		private IAuthMethod CreateResponseTarget() { return eC(); }
-		private void OpenResponseTarget(IAuthMethod target) { ((FormUploader)this).r(target); }
+		private void OpenResponseTarget(IAuthMethod target) { this.r(target); }
 
 		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
 		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
@@ -494,7 +494,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Sends text on the connection (the HTTP/2 preface).</summary>
-		protected internal Task e(string text) { return ((FormUploader)this).p(text, 1); }
+		protected internal Task e(string text) { return this.p(text, 1); }
 		/// <summary>A response event of the HTTP/2 session: 0 a header (name, value), 1 the status, 2 body bytes, 3 the end.</summary>
 		protected internal Task SendCommandAsync(int phase, object input) { return ProcessResponseEvent(phase, input); }
 
@@ -509,7 +509,7 @@ namespace CloudStorage {
 		protected internal Task K(IAuthMethod source) { return l(source); }
 		protected internal void Y(IAuthMethod source) { uploadStream = source; }
 		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
-		protected internal void W(IAuthMethod target) { ((FormUploader)this).r(target); }
+		protected internal void W(IAuthMethod target) { this.r(target); }
 		protected internal IAuthMethod x() { return ResponseTarget; }
 		/// <summary>The capture of the request body (TransferredRequest on).</summary>
 		protected internal ByteBuffer3 fqq { get { return RequestStream ?? new ByteBuffer3(); } }
@@ -548,7 +548,7 @@ namespace CloudStorage {
 		/// <summary>True when the SSLProvider setting names the internal (managed) TLS.</summary>
 		private bool UsesInternalSecurityApi() {
 			try {
-				return ((CharsetHolder)this).J("SSLProvider").GetAwaiter().GetResult().Trim() == "1";
+				return this.J("SSLProvider").GetAwaiter().GetResult().Trim() == "1";
 			} catch (Exception) {
 				return false;
 			}

@@ -235,7 +235,7 @@ namespace CloudStorage
 				{
 					 return this.M();
 				}
-				((FormUploader)this).a(v.GetValue());
+				this.a(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("MaxHTTPCookies"))
@@ -583,54 +583,54 @@ namespace CloudStorage
 				// write. A write falls through to the final return "".
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("GSSChecksum");
+					return await frl.J("GSSChecksum");
 				}
-				await ((CharsetHolder)this.frl).J("GSSChecksum=" + v.GetValue());
+				await frl.J("GSSChecksum=" + v.GetValue());
 			}
 			else if (v.Matches("KerberosIncludePAC"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IncludePAC");
+					return await frl.J("IncludePAC");
 				}
 				// Setting IncludePAC also turns on frk, the UseInternalKerberos flag. It also
 				// calls frl.M(true), the same setter KerberosUseTCP uses, so either value written
 				// here changes both of those settings.
 				this.frk = true;
 				this.frl.SetUseTcp(true);
-				await ((CharsetHolder)this.frl).J("IncludePAC=" + v.GetBool());
+				await frl.J("IncludePAC=" + v.GetBool());
 			}
 			else if (v.Matches("KerberosIntermediateTGSCount"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSCount");
+					return await frl.J("IntermediateTGSCount");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSCount=" + v.GetInt());
+				await frl.J("IntermediateTGSCount=" + v.GetInt());
 			}
 			else if (v.Matches("KerberosIntermediateTGSKDCHosts"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts");
+					return await frl.J("IntermediateTGSKDCHosts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCHosts=" + v.GetValue());
+				await frl.J("IntermediateTGSKDCHosts=" + v.GetValue());
 			}
 			else if (v.Matches("KerberosIntermediateTGSKDCPorts"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts");
+					return await frl.J("IntermediateTGSKDCPorts");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSKDCPorts=" + v.GetInt());
+				await frl.J("IntermediateTGSKDCPorts=" + v.GetInt());
 			}
 			else if (v.Matches("KerberosIntermediateTGSRealms"))
 			{
 				if (v.IsQuery())
 				{
-					return await ((CharsetHolder)this.frl).J("IntermediateTGSRealms");
+					return await frl.J("IntermediateTGSRealms");
 				}
-				await ((CharsetHolder)this.frl).J("IntermediateTGSRealms=" + v.GetValue());
+				await frl.J("IntermediateTGSRealms=" + v.GetValue());
 			}
 			else if (v.Matches("RetryErrorCodes"))
 			{

@@ -43,7 +43,7 @@ namespace CloudStorage
 				{
 					this.requestCount = 1;
 					this.emptyBytes = CharsetHolder.awa;
-					if (((ChatSession)this).AutoCloseStreams && this.uploadStream != null)
+					if (this.AutoCloseStreams && this.uploadStream != null)
 					{
 						try
 						{
@@ -531,7 +531,7 @@ namespace CloudStorage
 		{
 			bool[] secure = new bool[1];
 			string[] query = new string[] { "" };
-			StringUtil2.C(url, hostResult, serverHostResult, pathResult, query, refererResult, acceptResult, portResult, secure, redirect, this.allowPersistence, this.isSending, this.allowRedirect, this.HttpScheme, 80, this.HttpsScheme, 443, ((CharsetHolder)this).C(), this.authOptions);
+			StringUtil2.C(url, hostResult, serverHostResult, pathResult, query, refererResult, acceptResult, portResult, secure, redirect, this.allowPersistence, this.isSending, this.allowRedirect, this.HttpScheme, 80, this.HttpsScheme, 443, this.C(), this.authOptions);
 			if (secure[0])
 				this.Jm(true);
 			if (query[0].Length > 0)
@@ -862,7 +862,7 @@ namespace CloudStorage
 			this.ValidateHttpVersion(version);
 			if (this.httpVersion.Equals("2.0"))
 			{
-				AsyncHelper.p<string>(((CharsetHolder)this).J("ALPNExtension=h2"));
+				AsyncHelper.p<string>(this.J("ALPNExtension=h2"));
 			}
 			if (this.httpVersion.Equals("3.0"))
 			{
@@ -944,9 +944,9 @@ namespace CloudStorage
 			this.httpLogLevel = level;
 			// Level 2 or higher also turns on Kerberos packet logging in connectionPool2.
 			if (this.httpLogLevel >= 2)
-				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=true"));
+				AsyncHelper.p<string>(connectionPool2.J("LogKerberosPackets=true"));
 			else
-				AsyncHelper.p<string>(((CharsetHolder)this.connectionPool2).J("LogKerberosPackets=false"));
+				AsyncHelper.p<string>(connectionPool2.J("LogKerberosPackets=false"));
 		}
 
 		protected internal void FlushBuffer()

@@ -44,11 +44,11 @@ namespace CloudStorage
           {
             // fol 2 sends body bytes through J. fol 1 writes them to fqt.
             fol = 2;
-            if (((FormUploader)this).j.Length != 0)
+            if (this.j.Length != 0)
             {
               try
               {
-                ((FormUploader)this).r(eC());
+                this.r(eC());
               }
               catch (ApiException HeaderError)
               {
@@ -219,11 +219,11 @@ namespace CloudStorage
                 if (Flag)
                 {
                   fol = 2;
-                  if (((FormUploader)this).j.Length != 0)
+                  if (this.j.Length != 0)
                   {
                     try
                     {
-                      ((FormUploader)this).r(eC());
+                      this.r(eC());
                     }
                     catch (ApiException HeaderError)
                     {
@@ -339,7 +339,7 @@ namespace CloudStorage
               // fom counts how many of the two bytes after a chunk's data are still due. After the
               // subtraction, a single byte goes to index 1 - fom: with 2 due it lands at 0 (fom is
               // now 1), and the next single byte lands at 1 (fom is now 0).
-              fom = fom - (int)Math.Min((long)BytesRead, fom);
+              fom = fom - (int)Math.Min(BytesRead, fom);
               if (BytesRead == 1)
               {
                 fqu[(1 - ((int)fom))] = Buffer[0];
@@ -360,7 +360,7 @@ namespace CloudStorage
                 {
                   // In states 1 and 3, the byte count is clamped to the remaining fom so fom never
                   // goes below zero.
-                  ChunkBytes = (int)Math.Min((long)ChunkBytes, fom);
+                  ChunkBytes = (int)Math.Min(ChunkBytes, fom);
                   fom = fom - ChunkBytes;
                 }
                 int FinalSize = ChunkBytes;
@@ -435,7 +435,7 @@ namespace CloudStorage
                 // and body boundaries stay correct.
                 if (fok == 3 || fok == 1)
                 {
-                  fom = fom - (int)(Math.Min((long)BytesRead, fom));
+                  fom = fom - (int)(Math.Min(BytesRead, fom));
                 }
                 fon = fon + BytesRead;
                 Q = Q + BytesRead;

@@ -29,10 +29,10 @@ namespace CloudStorage
 				try
 				{
 					IAuthMethod body = uploadStream;
-					bool shouldDispose = ((ChatSession)this).AutoCloseStreams;
-					if (body == null && !StringUtil2.IsNullOrEmpty(((FormUploader)this).k))
+					bool shouldDispose = this.AutoCloseStreams;
+					if (body == null && !StringUtil2.IsNullOrEmpty(this.k))
 					{
-						body = (IAuthMethod)(Stream)new StreamAdapter((Stream)new FileUploadStream(((FormUploader)this).k));
+						body = (IAuthMethod)(Stream)new StreamAdapter(new FileUploadStream(this.k));
 						shouldDispose = true;
 					}
 					try
@@ -246,7 +246,7 @@ namespace CloudStorage
 					}
 					catch (ApiException failure)
 					{
-						SetPendingError(new ApiException((Exception)failure));
+						SetPendingError(new ApiException(failure));
 					}
 					// When the status is listed in frm and fri is set with ef() at 5, the next
 					// pass uses NTLM and a Negotiate header is dropped.
@@ -330,7 +330,7 @@ namespace CloudStorage
 				fra.v();
 				g();
 			}
-			((CharsetHolder)this).v();
+			this.v();
 		}
 
 		internal async Task BuildAuthorizationAsync(bool trace)
@@ -376,7 +376,7 @@ namespace CloudStorage
 					{
 						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
 						fpg = fpw + " " + D(fpw, fpf, acceptHeader, foy, fpx);
-						if (trace) WriteVerbose(((ChatSession)this).S(), "Info");
+						if (trace) WriteVerbose(this.S(), "Info");
 					}
 					break;
 				case 5:
@@ -412,7 +412,7 @@ namespace CloudStorage
 						else
 						{
 							fpg = D("Negotiate", fpf, acceptHeader, spn, fpx);
-							if (trace) WriteVerbose(((ChatSession)this).S(), "Info");
+							if (trace) WriteVerbose(this.S(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.

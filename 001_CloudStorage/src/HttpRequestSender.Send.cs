@@ -30,7 +30,7 @@ namespace CloudStorage
 				url = fqn;
 			}
 
-			if (!((ChatSession)this).UsesTls()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
+			if (!this.UsesTls()) throw new ApiException(166, "Plaintext URLs are not supported over HTTP/3.");
 			if (!HasConnection())
 			{
 				await Http3Session.l();
@@ -88,19 +88,19 @@ namespace CloudStorage
 
 					if (uploadStream != null)
 					{
-						await Http3Session.M(requestId, uploadStream, ((ChatSession)this).AutoCloseStreams);
-						if (((ChatSession)this).AutoCloseStreams)
+						await Http3Session.M(requestId, uploadStream, this.AutoCloseStreams);
+						if (this.AutoCloseStreams)
 						{
 							// uploadStream is dropped only when AutoCloseStreams says the stream was handed over for
 							// disposal, so a stream that is kept can be reused.
 							uploadStream = null;
 						}
 					}
-					else if (((FormUploader)this).k != null && ((FormUploader)this).k.Length > 0)
+					else if (this.k != null && this.k.Length > 0)
 					{
 						try
 						{
-							await Http3Session.M(requestId, new StreamAdapter(new FileUploadStream(((FormUploader)this).k)), true);
+							await Http3Session.M(requestId, new StreamAdapter(new FileUploadStream(this.k)), true);
 						}
 						catch (IOException ex)
 						{
@@ -162,7 +162,7 @@ namespace CloudStorage
 						}
 
 						// Each chunk is its size line, then the data, then a line break.
-						await ((FormUploader)this).p(StringUtil2.HexOf(count) + "\r\n", 1);
+						await this.p(StringUtil2.HexOf(count) + "\r\n", 1);
 					}
 
 					if (LogLevel >= 3)
@@ -170,7 +170,7 @@ namespace CloudStorage
 						WriteDebug(StringUtil2.RawSpan(buffer, 0, count), "RequestBody");
 					}
 
-					await ((ChatSession)this).J(buffer, 0, count, 2);
+					await this.J(buffer, 0, count, 2);
 					if (fos)
 					{
 						if (LogLevel >= 3)

@@ -145,17 +145,17 @@ internal partial class HttpRequestSender : FormUploader
                         {
                             // The upload stream is released only when X is true, so a stream that
                             // is not closed here stays attached to the owner for reuse.
-                            await Owner.D(Owner.uploadStream, "UploadStream", ((ChatSession)Owner).AutoCloseStreams);
-                            if (((ChatSession)Owner).AutoCloseStreams)
+                            await Owner.D(Owner.uploadStream, "UploadStream", Owner.AutoCloseStreams);
+                            if (Owner.AutoCloseStreams)
                             {
                                 Owner.uploadStream = null;
                             }
                         }
-                        else if (((FormUploader)Owner).k != null && ((FormUploader)Owner).k.Length > 0)
+                        else if (Owner.k != null && Owner.k.Length > 0)
                         {
                             try
                             {
-                                await Owner.D(new StreamAdapter(new FileUploadStream(((FormUploader)Owner).k)), "AttachedFile", true);
+                                await Owner.D(new StreamAdapter(new FileUploadStream(Owner.k)), "AttachedFile", true);
                             }
                             catch (IOException caught_e) {IoFailure = caught_e;throw new ApiException(IoFailure, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(IoFailure)); }
                         }
@@ -165,7 +165,7 @@ internal partial class HttpRequestSender : FormUploader
                     // chunked mode and only after every body part has been sent.
                     if (Owner.fos)
                     {
-                        await ((FormUploader)Owner).p("0\r\n\r\n", 1);
+                        await Owner.p("0\r\n\r\n", 1);
                         Owner.WriteVerbose("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
@@ -297,7 +297,7 @@ internal partial class HttpRequestSender : FormUploader
             else
             {
                 // With no ALPN result, HTTP/2 is assumed only when frj is set and en() is false.
-                if (owner.frj && !((ChatSession)owner).UsesTls())
+                if (owner.frj && !owner.UsesTls())
                 {
                     negotiatedHttp2 = true;
                 }
@@ -308,7 +308,7 @@ internal partial class HttpRequestSender : FormUploader
             if (!negotiatedHttp2)
             {
                 if (!owner.fri) throw new ApiException(161, "Server does not support HTTP/2 and AllowHTTPFallback is False.");
-                if (((ChatSession)owner).UsesTls()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
+                if (owner.UsesTls()) owner.FireSSLStatus("Server does not support ALPN protocol h2. Falling back to HTTP/1.1"); else throw new ApiException(161, "Plaintext URLs are not supported over HTTP/2.");
                 // The version is set to "1.1" before W so that the fallback request is sent as
                 // HTTP/1.1.
                 owner.X = "1.1";
@@ -359,17 +359,17 @@ internal partial class HttpRequestSender : FormUploader
 
                     if (owner.uploadStream != null)
                     {
-                        await owner.W(owner.uploadStream, "UploadStream", ((ChatSession)owner).AutoCloseStreams);
-                        if (((ChatSession)owner).AutoCloseStreams)
+                        await owner.W(owner.uploadStream, "UploadStream", owner.AutoCloseStreams);
+                        if (owner.AutoCloseStreams)
                         {
                             owner.uploadStream = null;
                         }
                     }
-                    else if (((FormUploader)owner).k != null && ((FormUploader)owner).k.Length > 0)
+                    else if (owner.k != null && owner.k.Length > 0)
                     {
                         try
                         {
-                            await owner.W(new StreamAdapter(new FileUploadStream(((FormUploader)owner).k)), "AttachedFile", true);
+                            await owner.W(new StreamAdapter(new FileUploadStream(owner.k)), "AttachedFile", true);
                         }
                         catch (IOException caught_e) {ioError = caught_e;throw new ApiException(ioError, 151, "Cannot open AttachedFile: " + ApiException.ErrorMessage(ioError)); }
                     }

@@ -230,16 +230,16 @@ namespace CloudStorage {
 		}
 		public override void Dispose(bool disposing)
 		{
-			if ((object)authOptions != null) {
+			if (authOptions != null) {
 				authOptions.Dispose();
 			}
-			if ((object)connectionPool2 != null) {
+			if (connectionPool2 != null) {
 				// v() is called on the pool before it is disposed.
 				connectionPool2.ClearToken();
 				connectionPool2.Dispose();
 			}
-			if ((object)connectionPool != null) connectionPool.DetachTransport();
-			if ((object)http3Session != null) http3Session.Detach();
+			if (connectionPool != null) connectionPool.DetachTransport();
+			if (http3Session != null) http3Session.Detach();
 			base.Dispose(disposing);
 		}
 		public override void SetKeepAlive(bool value)
@@ -318,7 +318,7 @@ namespace CloudStorage {
 		}
 		public virtual void PrepareRequest(IAuthMethod source)
 		{
-			((FormUploader)this).r(source);
+			this.r(source);
 			// base.j is cleared only when a source is given.
 			if (source != null) base.j = "";
 		}
@@ -396,7 +396,7 @@ namespace CloudStorage {
 				}
 				if (((((colon > -1) && entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal)))) ||((((colon > 0) && entry.StartsWith((string)((System.Object)(scheme + "://")),StringComparison.Ordinal)))))
 				{
-					return StringUtil2.Substring(entry,(int)((separator + 1)),colon);
+					return StringUtil2.Substring(entry, (separator + 1), colon);
 				}
 			}
 			return "";
@@ -422,7 +422,7 @@ namespace CloudStorage {
 				int colon = entry.LastIndexOf(":",StringComparison.Ordinal);
 				if (((colon > -1) && ((!((separator >= 0) || scheme.Equals("socks"))) || entry.StartsWith((string)((System.Object)(scheme + "=")),StringComparison.Ordinal))))
 				{
-					return int.Parse(StringUtil2.SubstringFrom(entry,(int)((colon + 1))).Trim());
+					return int.Parse(StringUtil2.SubstringFrom(entry, (colon + 1)).Trim());
 				}
 			}
 			return result;
@@ -450,7 +450,7 @@ namespace CloudStorage {
 			{
 				throw new ApiException(152,"No server specified in URL.");
 			}
-			bool isSslProduct = StringUtil2.EqualsIgnoreCase(((CharsetHolder)this).W(),"IPWorksSSL");
+			bool isSslProduct = StringUtil2.EqualsIgnoreCase(this.W(),"IPWorksSSL");
 			// When W() matches the checked string, only HTTPS is allowed; otherwise HTTP or HTTPS.
 			// The value in host is the URL scheme.
 			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(host, HttpScheme)) {
@@ -476,11 +476,11 @@ namespace CloudStorage {
 				{
 					string[] proxyEntries = StringUtil2.Split(proxyList,";");
 					int colon = proxyEntries[0].LastIndexOf(":",StringComparison.Ordinal);
-					this.firewallData.SetPort(int.Parse(proxyEntries[0].Substring(((int)(colon + 1)))));
+					this.firewallData.SetPort(int.Parse(proxyEntries[0].Substring(colon + 1)));
 					if (proxyEntries[0].StartsWith("https://",StringComparison.Ordinal))
 					{
 						int prefixLength = "https://".Length;
-						this.firewallData.SetHost(proxyEntries[0].Substring(prefixLength,((int)(colon - prefixLength))));
+						this.firewallData.SetHost(proxyEntries[0].Substring(prefixLength, colon - prefixLength));
 						this.firewallData.SetFirewallType(1);
 					}
 					else
@@ -493,7 +493,7 @@ namespace CloudStorage {
 			}
 			if ((proxyList.Length == 0) && this.ProxySettings.GetAutoDetect())
 			{
-				if (!ProxyData.IsSystemBypassed(this.serverHost,(int)this.port, this.host)) {
+				if (!ProxyData.IsSystemBypassed(this.serverHost, port, this.host)) {
 					this.UseProxy(this.host);
 				}
 				else {
@@ -503,7 +503,7 @@ namespace CloudStorage {
 			}
 			// The bypass decision comes after proxy selection and is applied to both the firewall
 			// and ProxySettings. Every later proxy step checks it.
-			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost,(int)this.port, this.host);
+			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost, port, this.host);
 			if ((this.firewallData != null))
 			{
 				this.firewallData.SetEnabled(!bypassProxy);
@@ -526,7 +526,7 @@ namespace CloudStorage {
 			else
 			{
 				this.oA(this.serverHost);
-				this.ou((int)this.port);
+				this.ou(port);
 			}
 			if (!StringUtil2.IsNullOrEmpty(this.contentDisposition))
 			{
@@ -644,8 +644,8 @@ namespace CloudStorage {
 				// colon, so 17 characters go to statusLine.
 				if ((lineEnd < colon))
 				{
-					statusLine = StringUtil2.Substring(message, 0, (int)((lineEnd + "\r\n".Length)));
-					headerText = StringUtil2.SubstringFrom(message,(int)(lineEnd + "\r\n".Length));
+					statusLine = StringUtil2.Substring(message, 0, (lineEnd + "\r\n".Length));
+					headerText = StringUtil2.SubstringFrom(message, lineEnd + "\r\n".Length);
 				}
 				ObjectList2 headers = new ObjectList2();
 				HeaderParser.v(headers, headerText);
@@ -696,8 +696,8 @@ namespace CloudStorage {
 				isCertCallbackSet = true;
 				serverCertValidationProperty = typeof(System.Net.HttpWebRequest).GetProperty("ServerCertificateValidationCallback");
 			}
-			if (serverCertValidationProperty != (System.Reflection.PropertyInfo)null) {
-				serverCertValidationProperty.SetValue((object)request, (object)new System.Net.Security.RemoteCertificateValidationCallback(this.ValidateServerCertificate), (object[])null);
+			if (serverCertValidationProperty != null) {
+				serverCertValidationProperty.SetValue(request, new System.Net.Security.RemoteCertificateValidationCallback(this.ValidateServerCertificate), null);
 				this.FireSSLStatus(".NET 4.5 or higher is present on this system. The SSLServerAuthentication event will be fired.");
 			} else {
 				this.FireSSLStatus(".NET 4.5 or higher is not present on this system. The SSLServerAuthentication event will not be fired.");
@@ -723,7 +723,7 @@ namespace CloudStorage {
 		{
 			if (this.abortPending) {
 				request.Abort();
-				((CharsetHolder)this).v();
+				this.v();
 			}
 		}
 

@@ -167,8 +167,8 @@ namespace CloudStorage
         internal void Enqueue(string host, string message)
         {
             pendingState = 1; // one outstanding callback
-            hosts.Add((object) host);
-            this.messages.Add((object) message);
+            hosts.Add(host);
+            this.messages.Add(message);
         }
     }
 

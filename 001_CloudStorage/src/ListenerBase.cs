@@ -156,7 +156,7 @@ namespace CloudStorage
                 {
                     throw new ApiException(282, "A valid certificate is required before the server can be activated.");
                 }
-                ApplySslSettings(((CharsetHolder)this).GetCharset(), GetSslOptions());
+                ApplySslSettings(this.GetCharset(), GetSslOptions());
             }
             IPAddress V = null;
             string I2 = GetLocalHost();

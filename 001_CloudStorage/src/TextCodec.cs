@@ -1494,7 +1494,7 @@ namespace CloudStorage
                     {
                         if (urlSafe && quadIndex > 0)
                         {
-                            while (quadIndex < 4) quad[quadIndex++] = (sbyte)99;
+                            while (quadIndex < 4) quad[quadIndex++] = 99;
                             break;
                         }
                         return;
@@ -1830,8 +1830,8 @@ namespace CloudStorage
             {
                 UpdateProgress();
                 // fill out partial groups on the end
-                readBuffer[read] = (byte)0;
-                readBuffer[read + 1] = (byte)0;
+                readBuffer[read] = 0;
+                readBuffer[read + 1] = 0;
 
                 writeBuffer[0] = (byte)(read + 32);
                 blockPosition = 0;

@@ -519,7 +519,7 @@ namespace CloudStorage {
         // EmitProcessingInstruction overwrites it while the header text is parsed. The declared
         // value therefore wins over the sniffed one.
         e(detectedEncoding);
-        System.IO.StreamReader reader = new System.IO.StreamReader((System.IO.Stream)stream, Encoding.GetEncoding(base.C()));
+        System.IO.StreamReader reader = new System.IO.StreamReader(stream, Encoding.GetEncoding(base.C()));
         char[] chunk = new char[4096];
         int count = 0;
         while ((count = await reader.ReadAsync(chunk, 0, chunk.Length)) > 0) {
@@ -543,7 +543,7 @@ namespace CloudStorage {
           file = new FileUploadStream(path);
           await DetectEncodingAsync(file);
           e(detectedEncoding);
-          reader = CollectionUtil.OpenReader((IAuthMethod)(System.IO.Stream)new StreamAdapter((System.IO.Stream)file), base.C());
+          reader = CollectionUtil.OpenReader((IAuthMethod)(System.IO.Stream)new StreamAdapter(file), base.C());
           char[] chunk = new char[10000];
           int count = 0;
           while ((count = await reader.ReadAsync(chunk, 0, chunk.Length)) > 0) {

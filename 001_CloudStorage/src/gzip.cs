@@ -845,9 +845,9 @@ namespace CloudStorage
                     else
                     {
                         if (neverIndex)
-                            output.WriteByte((byte)0);
+                            output.WriteByte(0);
                         else
-                            output.WriteByte((byte)64);
+                            output.WriteByte(64);
 
                         if (huffman)
                         {
