@@ -409,7 +409,7 @@ namespace CloudStorage
 		{
 			if (callbacks != null) {
 				
-				// The host receives the default verdict (accept only when the status equals iie)
+				// The host receives the default verdict (accept only when the status equals ChainOk)
 				// and may overwrite accept[0] to change it.
 				bool[] accept = new bool[] {
 					validationStatus == HostNameMatcher.ChainOk
@@ -424,7 +424,7 @@ namespace CloudStorage
 				callbacks.FireSSLServerAuthentication(cert, leaf.SubjectName(), leaf.IssuerName(), validationDesc, accept);
 				return accept[0];
 			}
-			// With no host callbacks, only a status equal to iie is accepted.
+			// With no host callbacks, only a status equal to ChainOk is accepted.
 			return validationStatus == HostNameMatcher.ChainOk;
 		}
 		

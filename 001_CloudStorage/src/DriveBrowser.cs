@@ -104,7 +104,7 @@ internal partial class DriveBrowser : ClientBase, IRemoteItem, ICertificateHolde
   /// </summary>
   public override void SetAuthorizationValue(string value)
   {
-      // The token is kept locally so that dy returns it, and is also passed to the base client.
+      // The token is kept locally so that GetAuthorizationValue returns it, and is also passed to the base client.
       accessTokenValue.Set(value);
       base.SetAuthorizationValue(value);
   }

@@ -208,7 +208,7 @@ namespace CloudStorage
 		}
 
 		/// <summary>
-		/// Reads the copy kept by GB instead of asking the base class.
+		/// Reads the copy kept by SetAuthorizationValue instead of asking the base class.
 		/// </summary>
 		public override string GetAuthorizationValue()
 		{

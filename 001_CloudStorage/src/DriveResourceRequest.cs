@@ -1109,7 +1109,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
   private void UpdateConflictBehavior() {
     // Precedence: rename if RenameIfExists is set, otherwise replace if the base overwrite flag
-    // rcr is set, otherwise fail.
+    // overwriteAllowed is set, otherwise fail.
     this.conflictBehavior.Set(renameIfExists ? "rename" : overwriteAllowed ? "replace" : "fail");
 
   }
@@ -1350,7 +1350,7 @@ internal class DriveResourceRequest : TreeNodeBase, IResourceEvents, IBlobSettin
 
     url.Append(path);
     // Query parameters already in the path, such as those in next links, are split out and
-    // re-added through Jm, so they merge with the configured parameters into one query string.
+    // re-added through AddParam, so they merge with the configured parameters into one query string.
     // Pairs with an empty name are dropped.
     url.Trim();
     if (skipQueryParams) return;

@@ -153,7 +153,7 @@ internal partial class DropboxFolderLister : ClientBase, IDropboxListing, ICerti
     TextBuffer2 savedHeader = new TextBuffer2();
     TextBuffer2 savedMetadata = new TextBuffer2();
     int savedSetting = GetRedirectLimit();
-    // Header, metadata and the iS setting are saved first so the finally block can restore them
+    // Header, metadata and the SetRedirectLimit setting are saved first so the finally block can restore them
     // even when the upload throws.
     try {
       savedHeader.Set(GetRequestContentType());

@@ -103,7 +103,7 @@ namespace CloudStorage {
               Owner.cQ("Calc certificate verify, hsMessages:",HandshakeMessages);
               ToVerify=null;
               // The hash that gets signed depends on the mode: R over the handshake messages when
-              // uQ() holds, r when uE() holds, and otherwise q when vm() is 1 or SHA-1 when it is
+              // IsSsl3() holds, BuildCertificateVerifyContent when IsTls13() holds, and otherwise HashTranscript when KeyType() is 1 or SHA-1 when it is
               // not.
               if(Owner.bun.IsSsl3()) {
                 ToVerify=Owner.R(null, Owner.bun.MasterSecret,HandshakeMessages);
@@ -115,7 +115,7 @@ namespace CloudStorage {
               Owner.cQ("Calc certificate verify, toVerify:",ToVerify);
               this.Signature=Owner.bun.Sign(ToVerify);
               Owner.cQ("Calc certificate verify, signature:",this.Signature);
-              // When ut() holds, the signature is preceded by an algorithm identifier. SHA-1 is
+              // When IsTls12() holds, the signature is preceded by an algorithm identifier. SHA-1 is
               // the default; sha256 and sha384 are chosen by iio values 1 and 2, but only with
               // RSA. DSA always uses sha1.
               if(Owner.bun.IsTls12()) {
@@ -184,7 +184,7 @@ namespace CloudStorage {
               }
               CheckRevocation=Owner.bvo.Checks();
               // The host name is passed only on the server side and only while bit 31 of bvc is
-              // clear; bvd is passed only on the server side when ut() holds. Otherwise empty
+              // clear; bvd is passed only on the server side when IsTls12() holds. Otherwise empty
               // strings are passed.
               resultAwaiter=ChainValidator.VerifyChainAsync(CertificateChain,ParsedCertificates,Owner.bvm,Owner.bvx,Owner.bvc,!(!Owner.buk||(Owner.bvc&2147483648L)!=0L)?Owner.bux:"",!(!Owner.buk||!Owner.bun.IsTls12())?Owner.bvd:"",ErrorStatus,this.Messages,CheckRevocation,Owner.bwe).GetAwaiter();
               if(!resultAwaiter.IsCompleted) {
@@ -198,7 +198,7 @@ namespace CloudStorage {
             AwaitedResult=resultAwaiter.GetResult();
             ResultCode=AwaitedResult;
             // Success is logged only when revocation checking was requested and the result equals
-            // iie.
+            // ChainOk.
             if(CheckRevocation!=0&&ResultCode==HostNameMatcher.ChainOk)Owner.ReportSslStatus("OCSP/CRL check OK.");
             // A non-empty error status is reported through j with code 280. Processing continues
             // after that call, as shown here.
@@ -212,7 +212,7 @@ namespace CloudStorage {
               throw new ApiException(280,this.Messages[0]);
             }
             Party=Owner.buk?"Server":"Client";
-            // Any result other than iie is reported as an error. It does not throw here, because g
+            // Any result other than ChainOk is reported as an error. It does not throw here, because g
             // or m below makes the final accept or reject decision.
             if(!(ResultCode==HostNameMatcher.ChainOk)) {
               ErrorMessage=string.Concat(new string[] {"Error verifying ",Party," certificate: ",StringUtil2.FormatHex(ResultCode, 4,true)," ",this.Messages[0]});
@@ -268,7 +268,7 @@ namespace CloudStorage {
           bool verified=false;
           System.Runtime.CompilerServices.TaskAwaiter awaiter=default(System.Runtime.CompilerServices.TaskAwaiter);
           if(i!=0) {
-            // The input is combined with the C and iim values before hashing. The signature is
+            // The input is combined with the ClientRandom and ServerRandom values before hashing. The signature is
             // then read as a length-prefixed block from Source.
             this.Digest=HostNameMatcher.Concat(this.Owner.bun.ClientRandom,this.Owner.bun.ServerRandom,Input);
             Hasher=this.Owner.jG(HashName);

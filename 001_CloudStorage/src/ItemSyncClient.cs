@@ -201,7 +201,7 @@ namespace CloudStorage
 		}
 		public void SetBaseUrl(string aa)
 		{
-			// GB receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
+			// SetAuthorizationValue receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
 			// that same processed value.
 			baseUrl.Set(aa);
 			baseUrl.UrlDecode();

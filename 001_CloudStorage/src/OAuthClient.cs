@@ -444,7 +444,7 @@ namespace CloudStorage {
 
                 }
 
-                // With AuthMethod 1 the client id and secret are handed to ig/ir/in rather than
+                // With AuthMethod 1 the client id and secret are handed to SelectAuthScheme/SetUser/in rather than
                 // written into the form body, so they never appear as client_id or client_secret
                 // fields.
                 if ((this.AuthMethod == 1))

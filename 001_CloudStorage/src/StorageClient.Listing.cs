@@ -121,7 +121,7 @@ namespace CloudStorage {
         case 0:
           bool HasMoreResult = await TrySelectAsync("/json/next_marker"
             );
-          // Stores the next marker when one is present and pJ() is false; otherwise stores an
+          // Stores the next marker when one is present and IsSelectedNull() is false; otherwise stores an
           // empty string, which ends marker paging.
           q(HasMoreResult && !IsSelectedNull() ? this.GetResponseText() : "");
           break;
