@@ -86,11 +86,11 @@ Partial Public Class clsWorkerThread
                     'Report thread status
                     freemem = getAvailableRAM()
                     If myBatchItem.ProcessCount = 0 Then
-                        NotifyProgress("Processing " & Path.GetFileName(myBatchItem.sourcefile) & " at " & freemem.ToString())
-                        NotifyStatus("-->Processing " & myBatchItem.infilename & " as " & myBatchItem.GUIID & " Free-mem:" & freemem.ToString)
+                        NotifyProgress("Processing " & Path.GetFileName(myBatchItem.sourcefile) & " at " & freemem)
+                        NotifyStatus("-->Processing " & myBatchItem.infilename & " as " & myBatchItem.GUIID & " Free-mem:" & freemem)
                     Else
-                        NotifyProgress("ReProcessing " & Path.GetFileName(myBatchItem.sourcefile) & " at " & freemem.ToString())
-                        NotifyStatus("-->ReProcessing " & myBatchItem.infilename & " as " & myBatchItem.GUIID & " Free-mem:" & freemem.ToString)
+                        NotifyProgress("ReProcessing " & Path.GetFileName(myBatchItem.sourcefile) & " at " & freemem)
+                        NotifyStatus("-->ReProcessing " & myBatchItem.infilename & " as " & myBatchItem.GUIID & " Free-mem:" & freemem)
                     End If
 
                     ' ProcessedCount is shared by the worker threads, so the increment is
@@ -246,7 +246,7 @@ Partial Public Class clsWorkerThread
                             ' minutes, 20 secs.
                             Dim d As TimeSpan = Date.Now - start
                             freemem = getAvailableRAM()
-                            NotifyStatus("   TIFRendering of " & pages.ToString & " pages completed in " & Math.Floor(d.TotalMinutes).ToString & " minutes, " & d.Seconds.ToString & " secs FreeMem:" & freemem.ToString)
+                            NotifyStatus("   TIFRendering of " & pages.ToString & " pages completed in " & Math.Floor(d.TotalMinutes).ToString & " minutes, " & d.Seconds.ToString & " secs FreeMem:" & freemem)
 
                             myBatchItem.PageCount = pages
 

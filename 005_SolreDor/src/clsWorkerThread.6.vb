@@ -447,7 +447,7 @@ Partial Public Class clsWorkerThread
             newImage = _gdPictureImaging(_ThreadId).CreateGdPictureImageFromFile(Indoc.ImageFile)
             Dim srcPage, firstPage As Integer
             For i = 1 To _gdPictureImaging(_ThreadId).GetPageCount(newImage)
-                _gdPictureImaging(_ThreadId).SelectPage(newImage, CInt(i))
+                _gdPictureImaging(_ThreadId).SelectPage(newImage, i)
                 srcPage = _gdPictureImaging(_ThreadId).CreateClonedGdPictureImage(newImage)
 
                 If DocTypePropsArray(_ThreadId).enhanceProps.PerformAdaptiveBinarization Or DocTypePropsArray(_ThreadId).PDFSaveIsMono Then

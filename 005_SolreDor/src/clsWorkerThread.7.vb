@@ -150,7 +150,6 @@ Partial Public Class clsWorkerThread
             ' value of zero formats as an empty number, giving " MB".
             Dim strm As String = CInt(AvailableRAM / (1024 * 1024)).ToString("###,###") & " MB"
             Dim sUsedRam As String = CStr(UsedRAM / (1024 * 1024)) & " MB"
-            strm = strm.ToString
             Return strm
         Catch exp As Exception
             ' Errors come back as text in the same string rather than as an exception.

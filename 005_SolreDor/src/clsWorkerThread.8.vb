@@ -191,7 +191,7 @@ Partial Public Class clsWorkerThread
                         ' selected below but not the loop position. "last" gives 99, taken as the
                         ' image's last page, and a number gives that page.
                         Dim zonePage As Integer = PageCnt
-                        GetZoneLocations(CStr(inFields(i).zoneLocation), ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, zonePage, aLeft, aTop)
+                        GetZoneLocations(inFields(i).zoneLocation, ZoneLeft, ZoneTop, ZoneWidth, ZoneHeight, zonePage, aLeft, aTop)
                         If zonePage = 99 Then zonePage = _gdPictureImaging(_ThreadId).GetPageCount(ThreadImage(_ThreadId))
 
 
