@@ -192,15 +192,15 @@ L0:
         objNewMember.PageCount = pageCount
         objNewMember.FileWasPdf = fileWaspdf
         objNewMember.ThumbStart = mvarThumbCount
-        objNewMember.ThumbEnd = CShort(mvarThumbCount + pageCount)
+        objNewMember.ThumbEnd = mvarThumbCount + pageCount
         ' The file name is the collection key, so it must be unique.
         mCol.Add(objNewMember, filename)
         Add = objNewMember
         objNewMember = Nothing
         ' The total advances only after the item is stored, so a rejected duplicate leaves it
-        ' unchanged. If the sum exceeds the Short range, CShort raises an overflow, which also
+        ' unchanged. If the sum exceeds the Short range, the addition raises an overflow, which also
         ' returns Nothing.
-        mvarThumbCount = CShort(mvarThumbCount + pageCount)
+        mvarThumbCount = mvarThumbCount + pageCount
         Exit Function
 L0:
         objNewMember = Nothing

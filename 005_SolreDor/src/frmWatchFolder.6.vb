@@ -307,7 +307,7 @@ Partial Public Class frmWatchFolder
         S = System.Diagnostics.Process.GetProcesses
 
         For i = 0 To S.GetUpperBound(0)
-            Pr = CType(S(i), System.Diagnostics.Process)
+            Pr = S(i)
 
             Try
                 If Not Pr.HasExited Then
