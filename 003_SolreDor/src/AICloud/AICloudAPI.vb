@@ -223,8 +223,7 @@ Namespace AICloud
                 ' throws here and yields "".
                 Dim doc As XDocument = XDocument.Parse(response.Content)
                 ' The root element becomes the single top-level JSON property.
-                Dim json As String = JsonConvert.SerializeXNode(doc)
-                Return json
+                Return JsonConvert.SerializeXNode(doc)
             Catch ex As Exception
                 Return ""
             End Try
@@ -247,8 +246,7 @@ Namespace AICloud
                 End If
                 Dim response As IRestResponse = client.Execute(request)
                 Dim doc As XDocument = XDocument.Parse(response.Content)
-                Dim json As String = JsonConvert.SerializeXNode(doc)
-                Return json
+                Return JsonConvert.SerializeXNode(doc)
             Catch ex As Exception
                 Return ""
             End Try
@@ -365,10 +363,9 @@ Namespace AICloud
                 If Not IsNothing(result) Then
                     results = result("response")
                 End If
-                Dim strResponseJson = response.Content
                 ' The raw response text is returned, including any paging fields the service
                 ' sends.
-                Return strResponseJson
+                Return response.Content
             Catch ex As Exception
                 Return ""
             End Try
@@ -394,8 +391,7 @@ Namespace AICloud
                 Dim results As String = ""
                 ' The raw response text is returned unchanged. A body that failed to parse above
                 ' never reaches this point.
-                Dim strResponseJson = response.Content
-                Return strResponseJson
+                Return response.Content
             Catch ex As Exception
                 Return ""
             End Try
