@@ -464,7 +464,6 @@ Partial Public Class clsWorkerThread
     Private Shared Function getSysDate() As String
         Try
             Dim d As Date = Now
-            Dim Datestr As String
             Dim Month1 As String
             Dim Day1 As String
 
@@ -480,8 +479,7 @@ Partial Public Class clsWorkerThread
                 Day1 = DateAndTime.Day(d)
             End If
 
-            Datestr = CStr(Year(d)) & "-" & Month1 & "-" & Day1
-            Return Datestr
+            Return CStr(Year(d)) & "-" & Month1 & "-" & Day1
 
         Catch ex As Exception
             Return ""

@@ -375,9 +375,7 @@ Partial Public Class clsWorkerThread
             Dim newLineEnd As Integer = sourceString.IndexOf(Environment.NewLine, _
                 newLineStart + newLineLen)
 
-            Dim firstLine As String = Left(sourceString, newLineStart)
-
-            Return firstLine
+            Return Left(sourceString, newLineStart)
         Catch ex As Exception
             Return sourceString
         End Try
