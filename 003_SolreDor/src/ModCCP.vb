@@ -2046,7 +2046,6 @@ errorhandle:
     ''' returned.
     ''' </summary>
     Public Function GetSequFileName(OrigFileName As String) As String
-        Dim tmpFileName As String
         Dim directory As String
         Try
 
@@ -2116,10 +2115,7 @@ errorhandle:
             Else
                 tmpNumPattern = FileCount
             End If
-            tmpFileName = directory & "\" & tmpBaseName & "_" & tmpNumPattern & tmpFileExtension
-
-
-            Return tmpFileName
+            Return directory & "\" & tmpBaseName & "_" & tmpNumPattern & tmpFileExtension
 
         Catch ex As Exception
             Return OrigFileName

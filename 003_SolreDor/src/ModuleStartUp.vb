@@ -363,7 +363,6 @@ Module ModuleStartUp
     ''' </summary>
     Public Function CreateBarcodPropsXML(ByVal inbarProps As structBarcode) As String
         Dim xmlDoc As New Xml.XmlDocument
-        Dim outstring As String
         Dim xmlBarcodeProps As Xml.XmlElement = xmlDoc.CreateElement("BarcodeSettings")
         Dim xmlBarcodeIsNumeric As Xml.XmlElement
         Dim xmlBookmarkLayout As Xml.XmlElement
@@ -482,8 +481,7 @@ Module ModuleStartUp
         xmlBarcodeProps.AppendChild(xmlBookmarkSplits)
 
 
-        outstring = xmlDoc.OuterXml
-        Return outstring
+        Return xmlDoc.OuterXml
     End Function
 
     ''' <summary>
@@ -494,7 +492,6 @@ Module ModuleStartUp
     ''' </summary>
     Public Function CreateTextMiningPropsXML(ByVal inProps As MiningDef) As String
         Dim xmlDoc As New Xml.XmlDocument
-        Dim outstring As String
         Dim xmlTextMiningProps As Xml.XmlElement = xmlDoc.CreateElement("TextMiningSettings")
 
         xmlDoc.AppendChild(xmlTextMiningProps)
@@ -538,8 +535,7 @@ Module ModuleStartUp
         xmlTextMiningProps.AppendChild(xmlFolderString)
 
 
-        outstring = xmlDoc.OuterXml
-        Return outstring
+        Return xmlDoc.OuterXml
     End Function
 
     Public Function ReadBarcodPropsXML(ByVal inString As String) As structBarcode
