@@ -1642,8 +1642,8 @@ errorhandle2:
                 instring = Replace(instring, vbCrLf & vbCrLf, vbCrLf)
             Loop
             'removes tabs
-            Do While instring.Contains(Chr(9))
-                instring = Replace(instring, Chr(9), " ")
+            Do While instring.Contains(vbTab)
+                instring = Replace(instring, vbTab, " ")
 
             Loop
             'removes double spaces

@@ -137,7 +137,7 @@ Partial Public Class clsWorkerThread
             ' threadPages is indexed by page number from 1 and must hold at least pagecount + 1
             ' entries.
             For toppage = PageNum To pagecount
-                NotifyProgress("ExtractBarcodes" & Chr(13) & Chr(10) & " page:" & toppage.ToString)
+                NotifyProgress("ExtractBarcodes" & vbCrLf & " page:" & toppage.ToString)
                 ' Clearing first stops a page with no barcodes from keeping an earlier value.
                 threadPages(toppage).Barcodes = ""
                 ' Lets the form repaint and handle input between pages.
@@ -275,7 +275,7 @@ Partial Public Class clsWorkerThread
                         BarList(i) = mvarBarcodeResult
                         BarType(i) = mvarBCType
 
-                        mvarBarcodeResult = mvarBarcodeResult & oBarCodeUtils(_ThreadId).GetBarString(i) & "(" & mvarBCType & ")" & Chr(13) & Chr(10)
+                        mvarBarcodeResult = mvarBarcodeResult & oBarCodeUtils(_ThreadId).GetBarString(i) & "(" & mvarBCType & ")" & vbCrLf
                     Next i
 
                     'call sort routine for page barcodes to get right order based on locations
