@@ -324,7 +324,7 @@ Public Class frmIndexSettings
         bOrderChanged = True
     End Sub
 
-    Private Sub btnIndexDownl_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnIndexDown.Click
+    Private Sub btnIndexDown_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnIndexDown.Click
         If lvfields.SelectedItems.Count = 0 Then Exit Sub
         MoveListViewItem(lvfields, False)
         bOrderChanged = True
@@ -463,7 +463,7 @@ Public Class frmIndexSettings
 
     End Sub
 
-    Private Sub ListView1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lvfields.SelectedIndexChanged
+    Private Sub lvfields_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lvfields.SelectedIndexChanged
 
 
         Dim x As Integer
@@ -522,7 +522,7 @@ Public Class frmIndexSettings
         End Try
     End Sub
 
-    Private Sub cmdEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnIndexEdit.Click
+    Private Sub btnIndexEdit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnIndexEdit.Click
         If lvfields.SelectedItems.Count = 0 Then Exit Sub
 
         If lvfields.SelectedItems(0).Text.ToLower.Contains("filepath") Then
@@ -782,7 +782,7 @@ Public Class frmIndexSettings
     End Sub
 
   
-    Private Sub btnZonalOCR_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClearZones2.Click
+    Private Sub btnClearZones2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClearZones2.Click
         Try
             Me.GdViewerZones.Cursor = Cursors.Default
             lblFieldName.Visible = True

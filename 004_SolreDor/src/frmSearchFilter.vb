@@ -15,7 +15,7 @@ Public Class frmSearchFilter
         ' "save" in any case, and updates otherwise.
         Me.btnSaveFilter.Text = inMode
     End Sub
-    Private Sub cmdCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCloseForm.Click
+    Private Sub btnCloseForm_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnCloseForm.Click
         Me.DialogResult = System.Windows.Forms.DialogResult.Cancel
         Me.Close()
     End Sub

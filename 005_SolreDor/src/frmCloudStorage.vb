@@ -144,7 +144,7 @@ Public Class frmCloudStorage
 
     End Sub
 
-    Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles btnSave.Click
+    Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click
         ' Only name, type and IO type are required; the four connection fields may be saved empty.
         If Not txtCloudStorageName.Text = "" And Not cmbCloudType.Text = "" And Not cmbCloudIOType.Text = "" Then
             ' The button caption set in the constructor decides between insert and update.
