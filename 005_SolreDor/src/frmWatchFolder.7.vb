@@ -611,7 +611,7 @@ Partial Public Class frmWatchFolder
     ''' Closing is refused while a batch runs. The first attempt empties the file list and arms
     ''' tmrCloseTimer. Later attempts during "Please Wait" are just cancelled.
     ''' </summary>
-    Private Sub frmMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub frmWatchFolder_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         If btnStartThreads.Text <> "Start Batch" Then
             e.Cancel = True
         End If
