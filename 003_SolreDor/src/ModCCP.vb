@@ -14,7 +14,7 @@ Module ModCCP
     ''' </summary>
     Public G_activeCommand As String
     Public G_ActiveString As String
-    Public G_CommandLIst As String
+    Public G_CommandList As String
 
     ''' <summary>
     ''' Returns a folder under the user's temp path and creates it if missing. The returned string
@@ -114,8 +114,8 @@ Module ModCCP
         Dim DocSizeLimit As Integer
         Dim DocSizeManager As Boolean
         Dim DateFormat As String
-        Dim inBoxFOlder As String
-        Dim InBoxAUthentication As String
+        Dim inBoxFolder As String
+        Dim InBoxAuthentication As String
         Dim TrainingURL As String
         Dim ProductName As String
         Dim MouseWheelMode As Integer
@@ -131,7 +131,7 @@ Module ModCCP
         Dim AuditSQLDBName As String
         Dim AuditUserName As String
         Dim AuditUserPWD As String
-        Dim AUditAccessPath As String
+        Dim AuditAccessPath As String
         Dim PrivacyMethod As Integer
         Dim DITCSQLServer As String
         Dim DITCSQLDBName As String
@@ -204,7 +204,7 @@ Module ModCCP
         Dim Author As String
         Dim DocPassword As String
         Dim CurrentPageTag As String
-        Dim BOokMarkCount As Integer
+        Dim BookMarkCount As Integer
         Dim ROILeft As Single
         Dim ROITop As Single
         Dim ROIWidth As Single
@@ -242,7 +242,7 @@ Module ModCCP
         Dim OCRThreaded As Boolean
         Dim OCRLanguage As String
         Dim OCRAutoRotate As Boolean
-        Dim OCrInvertText As Boolean
+        Dim OCRInvertText As Boolean
         Dim OCRSmooth As Boolean
         Dim isPortuguese As Boolean
         Dim isFrench As Boolean
@@ -316,7 +316,7 @@ Module ModCCP
     ''' Saves each split listed under the tree's first root node as its own PDF under
     ''' MiningProps.DestinationFolder, and returns the number of splits.
     ''' </summary>
-    Public Function gdSaveDocSPlitsToPDF(intree As TreeGX, inGDPDF As GdPicturePDF, Optional AppendtoExisting As Boolean = False, Optional numSelected As Integer = 0) As Integer
+    Public Function gdSaveDocSplitsToPDF(intree As TreeGX, inGDPDF As GdPicturePDF, Optional AppendtoExisting As Boolean = False, Optional numSelected As Integer = 0) As Integer
         Dim i As Integer
         Dim m As Integer, n As Integer
         Dim OutFile As String
@@ -1051,7 +1051,7 @@ Module ModCCP
     ''' The extension check ignores case. Unknown extensions give "", a PDF is classified by
     ''' GetDocType after loading, and an error returns Nothing.
     ''' </summary>
-    Public Function GetDocTypeByFIle(inFile As String) As String
+    Public Function GetDocTypeByFile(inFile As String) As String
         Try
             Dim strdocType As String = ""
             Dim gdPDF As New GdPicturePDF
@@ -1450,10 +1450,10 @@ errorhandle:
         Dim ActiveString As String
         ' The list is rebuilt on every call. Each entry is preceded by a comma so a lookup matches
         ' only from the start of a command.
-        G_CommandLIst = ",zoom,cut,copy,paste,width,erase,rubout"
-        G_CommandLIst = G_CommandLIst & ",line,text,circle,arc,sketch,highlight,polygon,ellipse,box,arrow,dimension"
-        G_CommandLIst = G_CommandLIst & ",open,save,print,undo"
-        G_CommandLIst = G_CommandLIst & ",deskew,despeckle,crop,approve"
+        G_CommandList = ",zoom,cut,copy,paste,width,erase,rubout"
+        G_CommandList = G_CommandList & ",line,text,circle,arc,sketch,highlight,polygon,ellipse,box,arrow,dimension"
+        G_CommandList = G_CommandList & ",open,save,print,undo"
+        G_CommandList = G_CommandList & ",deskew,despeckle,crop,approve"
 
         ActiveString = G_ActiveString & UCase(Chr(InKey))
         locSpace = InStr(1, ActiveString, " ")
@@ -1462,12 +1462,12 @@ errorhandle:
             ActiveString = Microsoft.VisualBasic.Right(ActiveString, Len(ActiveString) - locSpace)
         End If
 
-        locStr = InStr(1, G_CommandLIst, "," & LCase(ActiveString))
+        locStr = InStr(1, G_CommandList, "," & LCase(ActiveString))
         If locStr > 0 Then
             oaParseCommand = True
             'look for another, other than itself
             locNext = locStr + 1
-            locNext = InStr(locNext, G_CommandLIst, "," & LCase(ActiveString), CompareMethod.Text)
+            locNext = InStr(locNext, G_CommandList, "," & LCase(ActiveString), CompareMethod.Text)
 
             If locNext = 0 Then
                 G_ActiveString = ActiveString
@@ -2009,7 +2009,7 @@ errorhandle:
             myMessage.Body = strmessagebody
 
             myMessage.IsBodyHtml = True
-            ' myDocs is read from index 1, matching gdSaveDocSPlitsToPDF, and each file must still
+            ' myDocs is read from index 1, matching gdSaveDocSplitsToPDF, and each file must still
             ' exist when attached.
             For Z As Integer = 1 To Sendcount
                 myMessage.Attachments.Add(New System.Net.Mail.Attachment(myDocs(Z).splitName))

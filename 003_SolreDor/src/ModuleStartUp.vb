@@ -158,7 +158,7 @@ Module ModuleStartUp
         Public SplitOnCOntainingString As String
         Public Confidencethreshold As Integer
         Public bookmarkLayout As String
-        Public SeparatorSCript As String
+        Public SeparatorScript As String
         Public ExportCSVofBarcodes As Boolean
         Public ExpectedBarcodeCount As Integer
         Public BookmarkSplits As Boolean
@@ -1039,7 +1039,7 @@ Module ModuleStartUp
             SaveINISetting(inIniFile, "Barcodes", "MaxLength", DocTypeProps.MaxLength)
             SaveINISetting(inIniFile, "Barcodes", "BarDelimiter", DocTypeProps.BarDelimiter)
             SaveINISetting(inIniFile, "Barcodes", "BarcodesExpected", DocTypeProps.ExpectedBarcodeCount.ToString)
-            SaveINISetting(inIniFile, "Barcodes", "SeparatorScript", DocTypeProps.SeparatorSCript)
+            SaveINISetting(inIniFile, "Barcodes", "SeparatorScript", DocTypeProps.SeparatorScript)
 
             SaveINISetting(inIniFile, "Barcodes", "StampBarcodes", DocTypeProps.StampBarcodes.ToString)
             SaveINISetting(inIniFile, "Barcodes", "StampVertical", DocTypeProps.StampVertical.ToString)
@@ -1249,7 +1249,7 @@ Module ModuleStartUp
             If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.RegexPattern = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "SeparatorScript")
-            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SeparatorSCript = strvalue
+            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SeparatorScript = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "StampBarcodes")
             If (Not IsNothing(strvalue)) Then
@@ -1666,7 +1666,7 @@ Module ModuleStartUp
             strvalue = GetINISetting(InProfile, "General", "InboxFolder")
             ' Assigned even when empty, because GetINISetting never returns Nothing, so a profile
             ' without InboxFolder clears any earlier folder.
-            If Not IsNothing(strvalue) Then IRSession.inBoxFOlder = strvalue
+            If Not IsNothing(strvalue) Then IRSession.inBoxFolder = strvalue
 
             strvalue = GetINISetting(InProfile, "General", "PDFSaveIsMono")
             If (Not IsNothing(strvalue)) Then
@@ -1829,9 +1829,9 @@ Module ModuleStartUp
 
             strvalue = GetINISetting(InProfile, "OCR", "InvertText")
             If Boolean.TryParse(strvalue, boolv) = True Then
-                OCRSettings.OCrInvertText = CBool(strvalue)
+                OCRSettings.OCRInvertText = CBool(strvalue)
             Else
-                OCRSettings.OCrInvertText = False
+                OCRSettings.OCRInvertText = False
             End If
 
             strvalue = GetINISetting(InProfile, "OCR", "AutoRotate")

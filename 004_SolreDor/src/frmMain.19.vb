@@ -141,7 +141,7 @@ Partial Public Class frmMain
         BarcodeMaxLength.Value = DocTypeProps.MaxLength
         IntCOnfidence.Value = DocTypeProps.Confidencethreshold
 
-        txtSeparatorScript.Text = DocTypeProps.SeparatorSCript
+        txtSeparatorScript.Text = DocTypeProps.SeparatorScript
         chkSettingsStampFiles.Checked = DocTypeProps.StampBarcodes
         chkSettingsStampShowText.Checked = DocTypeProps.StampShowText
         chkSettingsDisplayVertical.Checked = DocTypeProps.StampVertical

@@ -193,7 +193,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub txtSeparatorScript_TextChanged_1(sender As Object, e As EventArgs) Handles txtSeparatorScript.TextChanged
-        DocTypeProps.SeparatorSCript = txtSeparatorScript.Text
+        DocTypeProps.SeparatorScript = txtSeparatorScript.Text
     End Sub
 
 

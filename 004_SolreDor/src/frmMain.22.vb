@@ -216,8 +216,8 @@ Partial Public Class frmMain
             If Not IsNothing(MyLastFolder) Then
                 OpenFileDialog1.InitialDirectory = MyLastFolder
             Else
-                If Not IsNothing(ModCCP.IRSession.inBoxFOlder) Then
-                    OpenFileDialog1.InitialDirectory = ModCCP.IRSession.inBoxFOlder
+                If Not IsNothing(ModCCP.IRSession.inBoxFolder) Then
+                    OpenFileDialog1.InitialDirectory = ModCCP.IRSession.inBoxFolder
                 Else
                     OpenFileDialog1.InitialDirectory = ProjectFolder
                 End If
@@ -533,7 +533,7 @@ Partial Public Class frmMain
                         gr_dest.Dispose()
                         lock = Nothing
                     End If
-                    If CurrentDoc.BOokMarkCount > 0 Then
+                    If CurrentDoc.BookMarkCount > 0 Then
                         Dim gr_dest As Graphics = Graphics.FromImage(bm)
                         Dim Bookmarks As New Bitmap(My.Resources._32_bookmark)
                         gr_dest.DrawImage(Bookmarks, 0, 60)

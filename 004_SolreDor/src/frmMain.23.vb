@@ -290,7 +290,7 @@ Partial Public Class frmMain
                 strTempFleIn = Temp_Path() & Path.GetFileNameWithoutExtension(strFilename) & ".pdf"
 
                 CurrentDoc.DocPassword = ""
-                CurrentDoc.BOokMarkCount = 0
+                CurrentDoc.BookMarkCount = 0
                 MyLastFolder = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
 
 
@@ -417,7 +417,7 @@ Partial Public Class frmMain
                         End If
                         tmpObject = DocumentPDF.GetPageCount
                         tmpObject = DocumentPDF.GetAuthor
-                        CurrentDoc.BOokMarkCount = DocumentPDF.GetBookmarkCount()
+                        CurrentDoc.BookMarkCount = DocumentPDF.GetBookmarkCount()
 
 
                         CurrentDoc.DocTitle = Path.GetFileNameWithoutExtension(strfilename)
@@ -450,7 +450,7 @@ Partial Public Class frmMain
                             End If
 
                         Next
-                        If CurrentDoc.BOokMarkCount > 0 Then
+                        If CurrentDoc.BookMarkCount > 0 Then
                             GetBookmarks(DocumentPDF, strfilename, intGDPageCount)
                         End If
                         DocumentPDF.CloseDocument()
@@ -494,7 +494,7 @@ Partial Public Class frmMain
             Dim theStatus = inPDF.GetStat()
             Dim strBookMarkString As String
             If inPDF.GetBookmarkCount > 0 Then
-                CurrentDoc.BOokMarkCount = inPDF.GetBookmarkCount
+                CurrentDoc.BookMarkCount = inPDF.GetBookmarkCount
                 If theStatus = GdPictureStatus.OK Then
                     strBookMarkString = System.IO.Path.GetFileNameWithoutExtension(inFile) & vbCrLf
                     Dim nRoot = inPDF.GetBookmarkRootID

@@ -563,8 +563,8 @@ Partial Public Class frmMain
                 sFileDialog.InitialDirectory = Path.GetDirectoryName(CurrentDoc.SourcePDF)
             ElseIf Not IsNothing(MyLastFolder) Then
                 sFileDialog.InitialDirectory = MyLastFolder
-            ElseIf Not IsNothing(IRSession.inBoxFOlder) Then
-                sFileDialog.InitialDirectory = IRSession.inBoxFOlder
+            ElseIf Not IsNothing(IRSession.inBoxFolder) Then
+                sFileDialog.InitialDirectory = IRSession.inBoxFolder
             Else
                 sFileDialog.InitialDirectory = ProjectFolder
             End If

@@ -43,7 +43,7 @@ Partial Public Class frmMain
                 Dim docType As String = ""
                 ext = Temp_Path() & Path.GetFileNameWithoutExtension(strRet) & ".pdf"
                 CurrentDoc.DocPassword = ""
-                CurrentDoc.BOokMarkCount = 0
+                CurrentDoc.BookMarkCount = 0
                 If OpenFileDialog1.FileName <> "" Then MyLastFolder = System.IO.Path.GetDirectoryName(OpenFileDialog1.FileName)
 
 

@@ -296,7 +296,7 @@ Partial Public Class frmMain
             If IRSession.EvaluationExpired Then
                 popupFreemium("This feature is only available with licensed versions of " + Application.ProductName)
             Else
-                DevComponents.DotNetBar.Controls.DesktopAlert.Show(gdSaveDocSPlitsToPDF(TreeGXSplit, GDcurrentPDF, False, 0).ToString & " Files saved to " & MiningProps.DestinationFolder & ".", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, DevComponents.DotNetBar.Controls.eDesktopAlertColor.Green, DevComponents.DotNetBar.Controls.eAlertPosition.TopRight, 7, _RunningAlertId, AddressOf AlertClicked)
+                DevComponents.DotNetBar.Controls.DesktopAlert.Show(gdSaveDocSplitsToPDF(TreeGXSplit, GDcurrentPDF, False, 0).ToString & " Files saved to " & MiningProps.DestinationFolder & ".", ChrW(&HF005).ToString, eSymbolSet.Awesome, Color.Empty, DevComponents.DotNetBar.Controls.eDesktopAlertColor.Green, DevComponents.DotNetBar.Controls.eAlertPosition.TopRight, 7, _RunningAlertId, AddressOf AlertClicked)
             End If
         Catch ex As Exception
             popupWarning(ex.Message)

@@ -353,7 +353,7 @@ Partial Public Class frmMain
                                 sourcePDF.SetPassword(CurrentDoc.DocPassword)
                             End If
                         End If
-                        CurrentDoc.BOokMarkCount = sourcePDF.GetBookmarkCount
+                        CurrentDoc.BookMarkCount = sourcePDF.GetBookmarkCount
                         nPages = sourcePDF.GetPageCount
                         sourcePDF.GetAuthor()
 

@@ -532,7 +532,7 @@ Partial Public Class frmMain
             GdViewerOCRImageProcessed.RemoveItemMenu(41)
 
 
-            chkOCRInvert.Checked = OCRSettings.OCrInvertText
+            chkOCRInvert.Checked = OCRSettings.OCRInvertText
             chkOCRThickenCharacters.Checked = OCRSettings.OCRThickenCharacters
             chkOCRAdaptive.Checked = OCRSettings.OCRAdaptiveThreshold
             chkOCRZoneThicken.Checked = OCRSettings.OCRThickenCharacters
@@ -582,7 +582,7 @@ Partial Public Class frmMain
             ' Setting Text rather than an index lets a DPI that is not in the list still be shown.
             cmbResolution.Text = IRSession.RenderDPI.ToString
 
-            txtInBoxFolder.Text = IRSession.inBoxFOlder
+            txtInBoxFolder.Text = IRSession.inBoxFolder
             chkPDFISMono.Checked = IRSession.PDFSaveIsMono
 
 

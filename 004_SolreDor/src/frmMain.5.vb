@@ -30,7 +30,7 @@ Partial Public Class frmMain
             SaveINISetting(iniFile, "General", "LoggingLevel", IRSession.loggingLevel)
 
             SaveINISetting(iniFile, "General", "BackupFolder", IRSession.BackupFolder)
-            SaveINISetting(iniFile, "General", "InboxFolder", IRSession.inBoxFOlder)
+            SaveINISetting(iniFile, "General", "InboxFolder", IRSession.inBoxFolder)
             SaveINISetting(iniFile, "General", "PDFResolution", IRSession.RenderDPI.ToString)
             SaveINISetting(iniFile, "General", "PDFSaveIsMono", IRSession.PDFSaveIsMono.ToString)
             SaveINISetting(iniFile, "General", "PDFColor", IRSession.PDFColor.ToString)
@@ -60,7 +60,7 @@ Partial Public Class frmMain
             SaveINISetting(iniFile, "OCR", "Thicken", OCRSettings.OCRThickenCharacters.ToString)
             SaveINISetting(iniFile, "OCR", "OCrSmooth", OCRSettings.OCRSmooth.ToString)
             SaveINISetting(iniFile, "OCR", "Threshold", OCRSettings.OCRAdaptiveThreshold.ToString)
-            SaveINISetting(iniFile, "OCR", "InvertText", OCRSettings.OCrInvertText.ToString)
+            SaveINISetting(iniFile, "OCR", "InvertText", OCRSettings.OCRInvertText.ToString)
             SaveINISetting(iniFile, "OCR", "OCRMode", OCRSettings.OCRMode)
 
             'Add Audit settings to iniFile
@@ -146,8 +146,8 @@ Partial Public Class frmMain
             ' Only Nothing is skipped. An empty string passes, so a blank InboxFolder entry clears
             ' the folder and the text box.
             If Not IsNothing(iniSetting) Then
-                IRSession.inBoxFOlder = iniSetting
-                txtInBoxFolder.Text = IRSession.inBoxFOlder
+                IRSession.inBoxFolder = iniSetting
+                txtInBoxFolder.Text = IRSession.inBoxFolder
             End If
             iniSetting = GetINISetting(iniFile, "General", "RejectToQA")
             If Not IsNothing(iniSetting) Then

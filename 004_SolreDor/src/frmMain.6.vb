@@ -323,7 +323,7 @@ Partial Public Class frmMain
                         Return False
                     End If
 
-                    CurrentDoc.BOokMarkCount = GDcurrentPDF.GetBookmarkCount()
+                    CurrentDoc.BookMarkCount = GDcurrentPDF.GetBookmarkCount()
 
                     PageCount = GDcurrentPDF.GetPageCount
                     Dim Title = GDcurrentPDF.GetAuthor()

@@ -426,7 +426,7 @@ Partial Public Class frmMain
 
             'clear everything out
             CurrentDoc.DocPassword = ""
-            CurrentDoc.BOokMarkCount = 0
+            CurrentDoc.BookMarkCount = 0
             CurrentDoc.FileName = ""
             CurrentDoc.DocTitle = ""
             CurrentDoc.IsBarcodeExtracted = False

@@ -34,7 +34,7 @@ Partial Public Class frmMain
         If FolderBrowserDialog1.ShowDialog = DialogResult.OK Then
 
             txtInBoxFolder.Text = FolderBrowserDialog1.SelectedPath
-            IRSession.inBoxFOlder = txtInBoxFolder.Text
+            IRSession.inBoxFolder = txtInBoxFolder.Text
         End If
 
     End Sub
@@ -121,7 +121,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub chkOCRInvert_CheckedChanged(sender As Object, e As EventArgs) Handles chkOCRInvert.CheckedChanged
-        OCRSettings.OCrInvertText = chkOCRInvert.Checked
+        OCRSettings.OCRInvertText = chkOCRInvert.Checked
     End Sub
 
     Private Sub rbOCRTopRight_CheckedChanged(sender As Object, e As EventArgs) Handles rbOCRTopRight.CheckedChanged

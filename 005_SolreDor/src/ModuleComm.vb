@@ -399,7 +399,7 @@ Module ModuleComm
         End Try
 
     End Sub
-    Public Sub CLearTracingLog()
+    Public Sub ClearTracingLog()
         Try
             tracebox.Clear()
         Catch ex As Exception

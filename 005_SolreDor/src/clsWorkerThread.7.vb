@@ -73,7 +73,7 @@ Partial Public Class clsWorkerThread
 
                 Dim c As System.Drawing.Color = System.Drawing.Color.Black
                 Dim strCode As String
-                strCode = ModCCP.GetOutputString(ModuleStartUp.DocTypePropsArray(_ThreadId).SeparatorSCript, "", "", "", False, "1")
+                strCode = ModCCP.GetOutputString(ModuleStartUp.DocTypePropsArray(_ThreadId).SeparatorScript, "", "", "", False, "1")
                 ' Detection ignores case, but only the three casings listed below are substituted.
                 If InStr(strCode.ToLower, "%filename") Then
                     strCode = Replace(strCode, "%filename", Path.GetFileNameWithoutExtension(inDoc.sourcefile))

@@ -125,7 +125,7 @@ Partial Public Class frmWatchFolder
                 rtbLogging.Text &= " Processing " & Path.GetFileName(filePath) & vbCrLf
 
                 workingFile = filePath
-                docType = GetDocTypeByFIle(filePath)
+                docType = GetDocTypeByFile(filePath)
 
 
                 docTitle = Path.GetFileName(filePath)
