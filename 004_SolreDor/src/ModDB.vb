@@ -335,7 +335,7 @@ Module ModDB
     ''' One node per file with infractions since inDate whose user or path contains the search text:
     ''' Tag "User|email", DataKeyString "guid|path"; a child "Doc|email|path|guid" opens the file.
     ''' </summary>
-    Public Sub FillNOdeWithPrivacyInfractions(ByVal inTree As Object, ByVal ConnString As String, ByVal SearchText As String, ByVal inDate As Date)
+    Public Sub FillNodeWithPrivacyInfractions(ByVal inTree As Object, ByVal ConnString As String, ByVal SearchText As String, ByVal inDate As Date)
         Dim ds As DataSet = QueryDS(ConnString, AuditType, "SELECT * FROM FileInfractions WHERE CreatedDate >= @p0 AND (UserEmail LIKE @p1 OR SourcePath LIKE @p1) ORDER BY CreatedDate DESC",
                                     inDate.Date, "%" & SearchText & "%")
         inTree.Nodes.Clear()

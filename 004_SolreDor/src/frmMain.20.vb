@@ -252,7 +252,7 @@ Partial Public Class frmMain
         CollapseMenuPanel()
         DisableAnimations()
 
-        ModDB.FillNOdeWithPrivacyInfractions(AdvTreeAuditUsers, ModDB.strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
+        ModDB.FillNodeWithPrivacyInfractions(AdvTreeAuditUsers, ModDB.strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
     End Sub
 
     Private Sub scDTBottom_SplitterMoved(sender As Object, e As SplitterEventArgs) Handles scDTBottom.SplitterMoved

@@ -127,7 +127,7 @@ Partial Public Class frmMain
     Private Sub RibbonTabPrivacy_Click(sender As Object, e As EventArgs) Handles RibbonTabPrivacy.Click
         Me.tabMain.SelectedTab = TabItemAnnotations
         ' The audit tree is reloaded on every tab click, using the current search text and date.
-        ModDB.FillNOdeWithPrivacyInfractions(Me.AdvTreeAuditUsers, ModDB.strPrivacyAuditConn, Me.txtAuditSearch.Text, Me.DateInputAuditor.Value)
+        ModDB.FillNodeWithPrivacyInfractions(Me.AdvTreeAuditUsers, ModDB.strPrivacyAuditConn, Me.txtAuditSearch.Text, Me.DateInputAuditor.Value)
         Me.TabControlLeft.SelectedTab = TabItemPrivacy
         scMain.Panel1Collapsed = False
     End Sub
@@ -270,7 +270,7 @@ Partial Public Class frmMain
                         strFile = tempPDFName
                     Case ".HTML", ".HTM"
                         Me.Cursor = Cursors.WaitCursor
-                        IRServices.COnvertHTMLtoPDF(strFile, tempPDFName)
+                        IRServices.ConvertHTMLtoPDF(strFile, tempPDFName)
                         strFile = tempPDFName
 
 

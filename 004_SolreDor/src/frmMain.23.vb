@@ -304,7 +304,7 @@ Partial Public Class frmMain
                         strFilename = strTempFleIn
                     Case ".HTML", ".HTM"
                         Me.Cursor = Cursors.WaitCursor
-                        IRServices.COnvertHTMLtoPDF(strFilename, strTempFleIn)
+                        IRServices.ConvertHTMLtoPDF(strFilename, strTempFleIn)
                         strFilename = strTempFleIn
 
                     Case ".TIF", ".TIFF", ".JPG", ".JPEG", ".PNG"

@@ -58,7 +58,7 @@ Partial Public Class frmMain
                         strFile = strPDFFile
                     Case ".HTML", ".HTM"
                         Me.Cursor = Cursors.WaitCursor
-                        IRServices.COnvertHTMLtoPDF(strFile, strPDFFile)
+                        IRServices.ConvertHTMLtoPDF(strFile, strPDFFile)
                         strFile = strPDFFile
                     Case ".TIFF", ".TIF", ".JPEG", ".JPG", ".PNG"
                         Me.Cursor = Cursors.WaitCursor

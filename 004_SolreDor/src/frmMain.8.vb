@@ -851,7 +851,7 @@ Partial Public Class frmMain
 
             CollapseMenuPanel()
             DisableAnimations()
-            FillNOdeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, _
+            FillNodeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, _
                                            DateInputAuditor.Value)
 
         Catch ex As Exception

@@ -111,7 +111,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub btnIdentitySearch_Click(sender As Object, e As EventArgs) Handles btnIdentitySearch.Click
-        FillNOdeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
+        FillNodeWithPrivacyInfractions(AdvTreeAuditUsers, strPrivacyAuditConn, txtAuditSearch.Text, DateInputAuditor.Value)
     End Sub
 
     Private Sub AdvTreeAuditUsers_NodeClick(sender As Object, e As TreeNodeMouseEventArgs) Handles AdvTreeAuditUsers.NodeClick

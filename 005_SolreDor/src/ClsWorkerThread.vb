@@ -536,7 +536,7 @@ Partial Public Class clsWorkerThread
         InitTessOCR()
     End Sub
 
-    Public ReadOnly Property DOcTypeCount
+    Public ReadOnly Property DocTypeCount
         Get
             Return _DocTypeCount
         End Get

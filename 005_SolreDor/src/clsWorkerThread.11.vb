@@ -167,7 +167,7 @@ Partial Public Class clsWorkerThread
    ByVal InScript As String, _
         ByVal inExpression As String, ByRef inPDF As GdPicture14.GdPicturePDF, ByVal inPage As Integer, ByRef textarray() As String, ByRef replacearray() As String, ByVal strReplaceMask As String) As Integer
         Dim counter As Integer = 0
-        Dim ModPDf As New GdPicture14.GdPicturePDF
+        Dim ModPDF As New GdPicture14.GdPicturePDF
         Try
             ' The document GUID and page number in the name keep temp files of different documents
             ' and pages apart.
@@ -176,19 +176,19 @@ Partial Public Class clsWorkerThread
             ' Slots 0..999 allow up to 1000 matches. A further match throws and the method returns
             ' 0. The caller must size replacearray at least as large as the expected match count.
             Dim replacepattern(999) As String
-            ModPDf.NewPDF()
+            ModPDF.NewPDF()
             ' A non-zero GdPicture status means failure.
-            If ModPDf.ClonePage(inPDF, inPage) Then
+            If ModPDF.ClonePage(inPDF, inPage) Then
                 MsgBox("Error loading redaction page")
-                ModPDf.CloseDocument()
+                ModPDF.CloseDocument()
                 Return 0
             End If
-            If ModPDf.SaveToFile(ClonedFileName) Then
+            If ModPDF.SaveToFile(ClonedFileName) Then
                 WriteThreadLog("  Clone File error. retrying page " & inPage.ToString, 1)
                 ' One retry after _sleepWait milliseconds, then the page is given up with 0.
                 Threading.Thread.Sleep(_sleepWait)
-                If ModPDf.SaveToFile(ClonedFileName) Then
-                    ModPDf.CloseDocument()
+                If ModPDF.SaveToFile(ClonedFileName) Then
+                    ModPDF.CloseDocument()
                     Return 0
                 End If
             End If
@@ -198,7 +198,7 @@ Partial Public Class clsWorkerThread
                 Dim SSExpression As New Regex(inExpression, RegexOptions.IgnoreCase)
                 Dim replacecount As Integer = 0, matches As Integer = 0
                 If doctype.ToLower = "pdfocr" Or doctype.ToLower = "image" Or doctype.ToLower = "pdfimage" Then
-                    Dim scanpageresult As String = ModPDf.GetPageText()
+                    Dim scanpageresult As String = ModPDF.GetPageText()
                     Dim matchCollection As MatchCollection = SSExpression.Matches(scanpageresult, 0)
                     matches = matchCollection.Count
                     For Each regexMatch As Match In matchCollection
@@ -237,10 +237,10 @@ Partial Public Class clsWorkerThread
                 ' The whole 1000-slot array is handed back. Entries at and past the returned count
                 ' are Nothing.
                 textarray = replacepattern
-                ModPDf.CloseDocument()
+                ModPDF.CloseDocument()
                 Return matches
             Catch ex As Exception
-                ModPDf.CloseDocument()
+                ModPDF.CloseDocument()
                 NotifyError("    PDFFindinPDF" & ex.Message)
                 Return 0
             End Try
@@ -248,7 +248,7 @@ Partial Public Class clsWorkerThread
             NotifyError("    PDFFindinPDF" & ex.Message)
             Return 0
         Finally
-            ModPDf.Dispose()
+            ModPDF.Dispose()
         End Try
     End Function
 

@@ -180,7 +180,7 @@ Partial Public Class clsWorkerThread
                         ' For HTML, TypeDesc stays empty and pages stays 0, and that is what
                         ' dbUpdateDocumentType records.
                         Case ".HTML", ".HTM"
-                            COnvertHTML2PDF(infile, pdfFile)
+                            ConvertHTML2PDF(infile, pdfFile)
                             myBatchItem.PDFFile = pdfFile
                             infile = pdfFile
                             dbUpdateDocumentType(myBatchItem.GUIID, TypeDesc, pages)

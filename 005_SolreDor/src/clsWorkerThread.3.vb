@@ -373,10 +373,10 @@ Partial Public Class clsWorkerThread
 
             Dim newbarcodesType() As String
             Dim rejectedConfidence As Integer = 0 'less than minimum threshold
-            Dim rejectedMAxMinLen As Integer = 0
+            Dim rejectedMaxMinLen As Integer = 0
             Dim rejectedcontains As Integer = 0
 
-            Dim BarcodeFoundOnAnyPAge As Boolean
+            Dim BarcodeFoundOnAnyPage As Boolean
 
             Dim MaxPageToProcess As Integer = 1
 
@@ -412,7 +412,7 @@ Partial Public Class clsWorkerThread
                     confirmedbarcodepositions = ""
                     confirmedbarcodeType = ""
                     rejectedConfidence = 0
-                    rejectedMAxMinLen = 0
+                    rejectedMaxMinLen = 0
                     rejectedcontains = 0
 
                     For i As Integer = 0 To newbarcodeConf.Length - 1
@@ -457,7 +457,7 @@ Partial Public Class clsWorkerThread
                                 confirmedbarcodepositions += newbarcodepositions(i) & "|"
                                 confirmedbarcodeType += newbarcodesType(i) & "|"
                             Else
-                                rejectedMAxMinLen += 1
+                                rejectedMaxMinLen += 1
                             End If
                         Next
                     End If
@@ -486,7 +486,7 @@ Partial Public Class clsWorkerThread
                         Next
                     End If
 
-                    WriteLog("   Rejected Barcodes: Confidence(" & rejectedConfidence.ToString & ") MinMax(" & rejectedMAxMinLen.ToString & ") Contains(" & rejectedcontains.ToString & ")", 2)
+                    WriteLog("   Rejected Barcodes: Confidence(" & rejectedConfidence.ToString & ") MinMax(" & rejectedMaxMinLen.ToString & ") Contains(" & rejectedcontains.ToString & ")", 2)
 
                     ' Only the filtered fields are overwritten. The All* fields keep the raw
                     ' extraction for later diagnosis.
@@ -529,13 +529,13 @@ Partial Public Class clsWorkerThread
                         ValidateBarcodeExtractions = True
                     Else
                         If MiningProps(_ThreadId).SplitFiles Then
-                            BarcodeFoundOnAnyPAge = False
+                            BarcodeFoundOnAnyPage = False
                             For i As Integer = 2 To iPageCount
                                 If Not threadPages(i).Barcodes = "" Then
-                                    BarcodeFoundOnAnyPAge = True
+                                    BarcodeFoundOnAnyPage = True
                                 End If
                             Next
-                            If BarcodeFoundOnAnyPAge Then
+                            If BarcodeFoundOnAnyPage Then
                                 strMessage = "No barcodes found on Page 1, but others were found. Check your Barcode Settings (Type, Confidence, Min, Max, etc.)"
                                 ' Page 1 gets a marker text so its Barcodes field is not empty.
                                 ' The result is True so the split can go ahead on the barcodes of
@@ -557,16 +557,16 @@ Partial Public Class clsWorkerThread
 
             Else
                 If MiningProps(_ThreadId).SplitFiles Then
-                    BarcodeFoundOnAnyPAge = False
+                    BarcodeFoundOnAnyPage = False
                     ' The search starts at 2 because page 1 is already known to have no barcodes.
                     For i As Integer = 2 To iPageCount
                         If Not threadPages(i).Barcodes = "" Then
-                            BarcodeFoundOnAnyPAge = True
+                            BarcodeFoundOnAnyPage = True
                         End If
                     Next
                     ' A document without a page 1 barcode passes only when splitting, when a later
                     ' page has a barcode, and when RejectOnNoFirstPageBardcode is off.
-                    If BarcodeFoundOnAnyPAge And Not DocTypePropsArray(_ThreadId).RejectOnNoFirstPageBardcode Then
+                    If BarcodeFoundOnAnyPage And Not DocTypePropsArray(_ThreadId).RejectOnNoFirstPageBardcode Then
                         strMessage = "No barcodes found on Page 1, but others were found. Check your Barcode Settings (Type, Confidence, Min, Max, etc.)"
                         ValidateBarcodeExtractions = True
                         Exit Function
@@ -587,7 +587,7 @@ Partial Public Class clsWorkerThread
 
         Try
             Dim newbarcodes() As String
-            Dim BarcodeFoundOnAnyPAge As Boolean
+            Dim BarcodeFoundOnAnyPage As Boolean
 
             WriteThreadLog("   ValidateExtractions:", 3)
 
@@ -597,13 +597,13 @@ Partial Public Class clsWorkerThread
             ' which is the value checked and cleared below.
             If Page1barcodes = "" Then
                 If MiningProps(_ThreadId).SplitFiles Then
-                    BarcodeFoundOnAnyPAge = False
+                    BarcodeFoundOnAnyPage = False
                     For i As Integer = 2 To iPageCount
                         If Not threadPages(i).Barcodes = "" Then
-                            BarcodeFoundOnAnyPAge = True
+                            BarcodeFoundOnAnyPage = True
                         End If
                     Next
-                    If BarcodeFoundOnAnyPAge And Not DocTypePropsArray(_ThreadId).RejectOnNoFirstPageBardcode Then
+                    If BarcodeFoundOnAnyPage And Not DocTypePropsArray(_ThreadId).RejectOnNoFirstPageBardcode Then
                         strMessage = "No barcodes found on Page 1, but others were found. Check your Barcode Settings (Type, Confidence, Min, Max, etc.)"
                         threadPages(1).Barcodes = ""
                         ValidateExtractions = True
@@ -623,13 +623,13 @@ Partial Public Class clsWorkerThread
                 If Page1barcodes = "" Then
                     'No barcodes on Page 1
                     If MiningProps(_ThreadId).SplitFiles Then
-                        BarcodeFoundOnAnyPAge = False
+                        BarcodeFoundOnAnyPage = False
                         For i As Integer = 2 To iPageCount
                             If Not threadPages(i).Barcodes = "" Then
-                                BarcodeFoundOnAnyPAge = True
+                                BarcodeFoundOnAnyPage = True
                             End If
                         Next
-                        If BarcodeFoundOnAnyPAge Then
+                        If BarcodeFoundOnAnyPage Then
                             strMessage = "No barcodes found on Page 1, but others were found. Check your Barcode Settings (Type, Confidence, Min, Max, etc.)"
                             ' The same page 1 marker as in ValidateBarcodeExtractions is set so
                             ' the split continues on later pages.
@@ -738,7 +738,7 @@ Partial Public Class clsWorkerThread
     End Function
 
 
-    Public Sub COnvertHTML2PDF(ByVal inFile As String, outPDF As String)
+    Public Sub ConvertHTML2PDF(ByVal inFile As String, outPDF As String)
         Try
             Dim number As String = "YOUR_SAUTINSOFT_SERIAL"
             SautinSoft.Document.DocumentCore.Serial = number

@@ -122,9 +122,9 @@ Partial Public Class clsWorkerThread
                     If pageCount > 0 Then
                         newDocID = System.Guid.NewGuid.ToString()
                         tmpFile = Temp_Path() & "\" & newDocID & ".pdf"
-                        ' The mining rows are keyed by the ID made in this method. SaveDocSPlits
+                        ' The mining rows are keyed by the ID made in this method. SaveDocSplits
                         ' makes its own document ID internally.
-                        If SaveDocSPlits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
+                        If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
                             Thread.Sleep(300)
                             If MiningProps(_ThreadId).TextMining Then
                                 dbUpdateDocumentOCRMining(newDocID, regexString, confString, FRenameString, FolderString)
@@ -145,13 +145,13 @@ Partial Public Class clsWorkerThread
             ' an entry at that index.
             tmpZA = threadPages(fieldlen)
             confString = threadPages(fieldlen).Confidence
-            ' The end page passed here runs past the document end. SaveDocSPlits stops at the last
+            ' The end page passed here runs past the document end. SaveDocSplits stops at the last
             ' page.
             If pageCount < DocTypePropsArray(_ThreadId).SplitCount And pageCount > 0 Then
 
                 newDocID = System.Guid.NewGuid.ToString()
                 tmpFile = Temp_Path() & "\" & newDocID & ".pdf"
-                If SaveDocSPlits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
+                If SaveDocSplits(inDocument, fieldlen, fieldlen + DocTypePropsArray(_ThreadId).SplitCount - 1, False) Then
                     Thread.Sleep(300)
                     If MiningProps(_ThreadId).TextMining Then
                         dbUpdateDocumentOCRMining(newDocID, regexString, confString, FRenameString, FolderString)
@@ -178,7 +178,7 @@ Partial Public Class clsWorkerThread
     ''' split then goes either to QA or to ReleaseFile. A rejected split still returns True; False
     ''' means an exception, a release failure or an empty range.
     ''' </summary>
-    Public Function SaveDocSPlits(ByVal inThreadDoc As BatchItems, ByVal startpage As Integer, ByVal endpage As Integer, Optional ByVal blnRejectFile As Boolean = False) As Boolean
+    Public Function SaveDocSplits(ByVal inThreadDoc As BatchItems, ByVal startpage As Integer, ByVal endpage As Integer, Optional ByVal blnRejectFile As Boolean = False) As Boolean
 
         Dim gdoutPDF As New GdPicturePDF
         Dim docPDF As New GdPicturePDF

@@ -652,7 +652,7 @@ Partial Public Class clsWorkerThread
                             ' barcode on its start page is still saved, flagged, and routed to
                             ' rejection.
                             If strRegexData = "" And DocTypePropsArray(_ThreadId).SplitEveryN And countpages >= DocTypePropsArray(_ThreadId).SplitCount Then
-                                If SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, True) Then
+                                If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, True) Then
                                     If countpages = 1 Then
                                         errorString = "No barcodes found on page " & startPage.ToString & " when expected every page."
                                     Else
@@ -665,11 +665,11 @@ Partial Public Class clsWorkerThread
                                 End If
                             ElseIf Not IsNothing(strRegexData) AndAlso strRegexData.ToLower.StartsWith("nobarcodes") Then
                                 errorString = "No barcode found on first page "
-                                SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, True)
+                                SaveDocSplits(inDocument, startPage, startPage + countpages - 1, True)
                                 RejectFile(inDocument, inDocument.infilename, Errordesc, errorString)
                                 ModDB.dbUpdateDocumentStatus(inDocument.GUIID, "QC", errorString, 0)
                                 NotifyStatus("   File Rejected:" & errorString)
-                            ElseIf SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, False) Then
+                            ElseIf SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
                                 ' A fixed 300 ms pause follows each save before the database
                                 ' update.
                                 System.Threading.Thread.Sleep(300)
@@ -680,7 +680,7 @@ Partial Public Class clsWorkerThread
                                 End If
                             End If
                         ElseIf MiningProps(_ThreadId).TextMining Then
-                            If SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, False) Then
+                            If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
                                 System.Threading.Thread.Sleep(300)
                                 If MiningProps(_ThreadId).TextMining Then
                                     ModDB.dbUpdateDocumentOCRMining(strGUID, strRegexFields, OCRConfidence, strRenamefield, strFolderfield)
@@ -717,7 +717,7 @@ Partial Public Class clsWorkerThread
 
                 ' Unlike inside the loop, text and barcode mining are tested separately here, so
                 ' both records can be written for the last split.
-                If SaveDocSPlits(inDocument, startPage, startPage + countpages - 1, False) Then
+                If SaveDocSplits(inDocument, startPage, startPage + countpages - 1, False) Then
                     System.Threading.Thread.Sleep(300)
                     If MiningProps(_ThreadId).TextMining Then
                         strRegexFields = threadPages(startPage).RegexResults
@@ -736,7 +736,7 @@ Partial Public Class clsWorkerThread
 
             Return True
         Catch ex As Exception
-            ' Any exception returns False, even after earlier SaveDocSPlits calls have already run
+            ' Any exception returns False, even after earlier SaveDocSplits calls have already run
             ' for this document.
             WriteThreadLog("   SplitandSave error: " & ex.Message, 1)
             Return False

@@ -275,7 +275,7 @@ Partial Public Class frmWatchFolder
     ''' Unchecks every document type and hides its checkbox. An empty tree is left as is, and errors
     ''' are ignored.
     ''' </summary>
-    Private Sub DeselectALlFolders()
+    Private Sub DeselectAllFolders()
         Try
             If Me.AdvTreeDocTypes.Nodes(0).Nodes.Count > 0 Then
                 For i = 0 To Me.AdvTreeDocTypes.Nodes(0).Nodes.Count - 1

@@ -219,7 +219,7 @@ Partial Public Class frmWatchFolder
 
                     Case ".HTML", ".HTM"
                         Me.Cursor = System.Windows.Forms.Cursors.WaitCursor
-                        IRServices.COnvertHTMLtoPDF(filePath, sString)
+                        IRServices.ConvertHTMLtoPDF(filePath, sString)
                         Me.Cursor = System.Windows.Forms.Cursors.Default
                         filePath = sString
                         rtbLogging.Text = rtbLogging.Text & "   Converting PDF to TIF" & vbCrLf

@@ -207,7 +207,7 @@ Partial Public Class frmWatchFolder
                         ' A failed conversion rejects the file.
                         Case ".HTML", ".HTM"
                             Me.Cursor = Cursors.WaitCursor
-                            If IRServices.COnvertHTMLtoPDF(sourcefile, newFileName) = False Then
+                            If IRServices.ConvertHTMLtoPDF(sourcefile, newFileName) = False Then
                                 Me.Cursor = Cursors.Default
                                 DBAddException(DocumentGUID, "HTML Conversion", "COnvertHTMLtoPDF", "The File could not be converted to PDF")
                                 RejectFile(DocumentGUID, ProcessPath, 0)

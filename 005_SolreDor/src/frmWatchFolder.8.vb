@@ -191,7 +191,7 @@ Partial Public Class frmWatchFolder
 
 
     Private Sub btnWatchUnselect_Click(sender As Object, e As EventArgs)
-        DeselectALlFolders()
+        DeselectAllFolders()
     End Sub
 
     Private Sub btnResetDemoFiles_Click(sender As Object, e As EventArgs)
@@ -236,7 +236,7 @@ Partial Public Class frmWatchFolder
         CircularProgress1.ProgressColor = Color.White
         CircularProgress1.IsRunning = True
         ' Only the selected node is left checked, so the timer picks up just this one profile.
-        DeselectALlFolders()
+        DeselectAllFolders()
         AdvTreeDocTypes.SelectedNode.Checked = True
         ' Uses the same node-index-to-array-slot pairing as Start. Processing settings load only
         ' if the profile load succeeded.

@@ -615,7 +615,7 @@ Namespace EldaDorLib
             End Try
         End Function
 
-        Public Function COnvertHTMLtoPDF(ByVal inFile As String, ByVal outPDF As String) As Boolean
+        Public Function ConvertHTMLtoPDF(ByVal inFile As String, ByVal outPDF As String) As Boolean
             Try
                 SautinSoft.Document.DocumentCore.Serial = "YOUR_SAUTINSOFT_SERIAL"
                 Dim dc As SautinSoft.Document.DocumentCore = SautinSoft.Document.DocumentCore.Load(inFile, New SautinSoft.Document.HtmlLoadOptions())
