@@ -143,8 +143,8 @@ Partial Public Class clsWorkerThread
             Dim pc As New Microsoft.VisualBasic.Devices.ComputerInfo
             Dim UsedRAM As UInt64
             Dim AvailableRAM As UInt64
-            AvailableRAM = UInt64.Parse(pc.AvailablePhysicalMemory.ToString)
-            UsedRAM = UInt64.Parse(pc.TotalPhysicalMemory.ToString) - UInt64.Parse(pc.AvailablePhysicalMemory.ToString)
+            AvailableRAM = pc.AvailablePhysicalMemory
+            UsedRAM = pc.TotalPhysicalMemory - pc.AvailablePhysicalMemory
 
             ' Bytes are converted to MB. For example, 8,589,934,592 bytes gives "8,192 MB". A
             ' value of zero formats as an empty number, giving " MB".
