@@ -142,13 +142,13 @@ Partial Public Class frmMain
                                 ' with 1 (Rotate90FlipNone). Any other reading, including 0,
                                 ' leaves the page as it is.
                                 If orientation = 90 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 3)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
                                     popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf orientation = 180 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 2)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
                                     popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf orientation = 270 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 1)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
                                     popupNotification("   Rotated Page 1 270 degrees")
                                 End If
 
@@ -230,13 +230,13 @@ Partial Public Class frmMain
 
                                 If _gdPictureOcr.GetStat = GdPictureStatus.OK Then orientation = _gdPictureOcr.GetOrientation                  ' Reads the orientation of the sample image.
                                 If orientation = 90 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 3)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate270FlipNone)
                                     popupNotification("   Rotated page 1 90 degrees")
                                 ElseIf orientation = 180 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 2)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate180FlipNone)
                                     popupNotification("   Rotated page 1 180 degrees")
                                 ElseIf orientation = 270 Then
-                                    _gdPictureImaging.Rotate(mvarrenderpage, 1)
+                                    _gdPictureImaging.Rotate(mvarrenderpage, RotateFlipType.Rotate90FlipNone)
                                     popupNotification("   Rotated Page 1 270 degrees")
                                 End If
 
