@@ -139,8 +139,8 @@ Partial Public Class frmMain
                         ' Orientation OCR accepts only uppercase letters, digits and the period.
                         SetOcrParameters("ABCDEFGHIJKLMNOPQRSTUVWXYZ1234567890.")
                         Dim intRot As Integer = 0
-                        Dim intWidth = CInt(_gdPictureImaging.GetWidth(mvarrenderpage))
-                        Dim intheight = CInt(_gdPictureImaging.GetHeight(mvarrenderpage))
+                        Dim intWidth = _gdPictureImaging.GetWidth(mvarrenderpage)
+                        Dim intheight = _gdPictureImaging.GetHeight(mvarrenderpage)
                         ' The orientation check runs on a full-size clone, so only mvarrenderpage
                         ' receives the rotation.
                         _document.ImageId = _gdPictureImaging.CreateClonedGdPictureImageArea(mvarrenderpage, 0, 0, intWidth, intheight)

@@ -726,7 +726,7 @@ Partial Public Class frmMain
                 adrNode.Text = "NotClassified"
                 ' 99999 is the template ID that ClassifyCurrentDocument assigns to ambiguous
                 ' pages. Change both places together.
-                adrNode.Tag = "99999".ToString
+                adrNode.Tag = "99999"
                 adrNode.DataKeyString = "doctype|" & adrNode.Text
 
                 adrNode.CellPartLayout = DevComponents.Tree.eCellPartLayout.Vertical

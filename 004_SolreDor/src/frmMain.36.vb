@@ -532,7 +532,7 @@ Partial Public Class frmMain
                 popupWarning("This license is not activated, Indexing disabled")
                 Exit Sub
             End If
-            If CType(TreeGXDocs.Nodes(0).Nodes, DevComponents.Tree.NodeCollection).Count < 1 Then
+            If TreeGXDocs.Nodes(0).Nodes.Count < 1 Then
                 popupWarning("Please load a document before indexing!")
                 Exit Sub
             End If

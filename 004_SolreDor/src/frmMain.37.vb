@@ -296,7 +296,7 @@ Partial Public Class frmMain
 
                 Dim workflownode As New Windows.Forms.ListViewItem
                 workflownode.SubItems(0).Text = strDocumentID
-                workflownode.SubItems.Add(strPages.ToString)
+                workflownode.SubItems.Add(strPages)
                 workflownode.SubItems.Add(strClassification)
                 workflownode.SubItems.Add(strStatus)
                 workflownode.Name = strDocumentID
