@@ -155,7 +155,7 @@ Module ModuleStartUp
         Public SplitIfContains As Boolean
         Public SplitEveryN As Boolean
         Public SplitCount As Integer
-        Public SplitOnCOntainingString As String
+        Public SplitOnContainingString As String
         Public Confidencethreshold As Integer
         Public bookmarkLayout As String
         Public SeparatorScript As String
@@ -754,7 +754,7 @@ Module ModuleStartUp
         inBarProps.RemoveSepPage = False
         inBarProps.SplitIfContains = False
         inBarProps.SplitOnCommon = False
-        inBarProps.SplitOnCOntainingString = ""
+        inBarProps.SplitOnContainingString = ""
         inBarProps.RegexPattern = ""
         inBarProps.SplitEveryN = False
         inBarProps.SplitCount = 0
@@ -925,7 +925,7 @@ Module ModuleStartUp
         End If
 
         inBarProps.SplitIfContains = GetINISetting(iniFile, inProfile, "OnlySplitBCContains")
-        inBarProps.SplitOnCOntainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
+        inBarProps.SplitOnContainingString = GetINISetting(iniFile, inProfile, "BCContainsText")
         inBarProps.RegexPattern = GetINISetting(iniFile, inProfile, "Barcoderegex")
         If LCase(GetINISetting(iniFile, inProfile, "SplitOnCommon")) = "true" Then
             inBarProps.SplitOnCommon = True
@@ -1054,7 +1054,7 @@ Module ModuleStartUp
             SaveINISetting(inIniFile, "Barcodes", "SplitEveryN", DocTypeProps.SplitEveryN)
             SaveINISetting(inIniFile, "Barcodes", "SplitOnCommon", DocTypeProps.SplitOnCommon)
             SaveINISetting(inIniFile, "Barcodes", "SplitIfContains", DocTypeProps.SplitIfContains)
-            SaveINISetting(inIniFile, "Barcodes", "SplitContainsString", DocTypeProps.SplitOnCOntainingString)
+            SaveINISetting(inIniFile, "Barcodes", "SplitContainsString", DocTypeProps.SplitOnContainingString)
 
             SaveINISetting(inIniFile, "Barcodes", "BarcodeRegex", DocTypeProps.RegexPattern)
 
@@ -1108,7 +1108,7 @@ Module ModuleStartUp
             inbarProps.SplitIfContains = False
             inbarProps.SplitOnCommon = False
             inbarProps.BookmarkSplits = False
-            inbarProps.SplitOnCOntainingString = ""
+            inbarProps.SplitOnContainingString = ""
             inbarProps.RegexPattern = ""
             inbarProps.SplitEveryN = False
             inbarProps.SplitCount = 0
@@ -1243,7 +1243,7 @@ Module ModuleStartUp
             End If
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "SplitContainsString")
-            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SplitOnCOntainingString = strvalue
+            If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.SplitOnContainingString = strvalue
 
             strvalue = GetINISetting(inIniFile, "Barcodes", "BarcodeRegex")
             If Not IsNothing(strvalue) And strvalue.Length > 0 Then inbarProps.RegexPattern = strvalue

@@ -57,7 +57,7 @@ Partial Public Class clsWorkerThread
                     Next
                     Dim level As Integer = If(zoneText = "", 0, GetQualityofBlock(blkObj, zoneText))
                     If inFields(x).RegexRule <> "" Then zoneText = GetRegexExpression(inFields(x).RegexRule, zoneText)
-                    zoneText = CleanupResults(zoneText, DocTypePropsArray(_ThreadId).SplitIfContains, DocTypePropsArray(_ThreadId).SplitOnCOntainingString)
+                    zoneText = CleanupResults(zoneText, DocTypePropsArray(_ThreadId).SplitIfContains, DocTypePropsArray(_ThreadId).SplitOnContainingString)
                     If IsNothing(zoneText) Then zoneText = ""
                     If DocTypePropsArray(_ThreadId).enhanceProps.zoneRemoveSpaces Then zoneText = Replace(zoneText, " ", "")
                     If zoneText = "" Then level = 0

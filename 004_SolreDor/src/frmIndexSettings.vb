@@ -5,7 +5,7 @@ Public Class frmIndexSettings
     Dim bOrderChanged As Boolean = False
     Dim gdPDF As GdPicture14.GdPicturePDF
     Dim callerPDF As GdPicture14.GdPicturePDF
-    Dim gdIMaging As GdPicture14.GdPictureImaging
+    Dim gdImaging As GdPicture14.GdPictureImaging
     Dim locImage As Integer
     Dim mousedownx As Integer
     Dim mousedowny As Integer
@@ -79,12 +79,12 @@ Public Class frmIndexSettings
             ToolTip1.SetToolTip(btnIndexUp, "Move Up Display Order")
             ToolTip1.SetToolTip(btnIndexDown, "Move Down Display Order")
 
-            ' An image is rendered only when the supplied PDF has pages. gdIMaging and locImage
+            ' An image is rendered only when the supplied PDF has pages. gdImaging and locImage
             ' are set here or by loading a sample file, and the move and resize handlers depend on
             ' both.
             If gdPDF.GetPageCount > 0 Then
                 locImage = gdPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
-                gdIMaging = New GdPicture14.GdPictureImaging
+                gdImaging = New GdPicture14.GdPictureImaging
                 GdViewerZones.DisplayFromGdPictureImage(locImage)
                 Call DisplayOCRZones()
             End If
@@ -720,10 +720,10 @@ Public Class frmIndexSettings
                 ' This local shadows the field of the same name. Copying it to Me.locImage is what
                 ' lets the move and resize handlers measure the new page.
                 Dim locImage As Integer = gdPDF.RenderPageToGdPictureImage(IRSession.RenderDPI, True)
-                gdIMaging = New GdPicture14.GdPictureImaging
+                gdImaging = New GdPicture14.GdPictureImaging
                 Me.locImage = locImage
                 GdViewerZones.DisplayFromGdPictureImage(Me.locImage)
-                If oldImage <> 0 Then gdIMaging.ReleaseGdPictureImage(oldImage)
+                If oldImage <> 0 Then gdImaging.ReleaseGdPictureImage(oldImage)
 
             End If
             Me.GdViewerZones.RemoveAllRegions()
@@ -822,7 +822,7 @@ Public Class frmIndexSettings
 
             ' This zone string is in page pixels, converted from the annotation's inches as in the
             ' region handlers.
-            item = "OCR:" + CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString + ":" + CInt(rect.Width / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Height / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString
+            item = "OCR:" + CInt(rect.Left / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Top / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString + ":" + CInt(rect.Width / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth).ToString + ":" + CInt(rect.Height / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight).ToString
 
 
             If lvfields.SelectedItems.Count = 0 Then Exit Sub
@@ -857,23 +857,23 @@ Public Class frmIndexSettings
             Dim y1 As Integer
             Dim w1 As Integer
             Dim h1 As Integer
-            Dim oldscaleX As Double = gdIMaging.GetWidthInches(locImage)
-            Dim oldscaleY As Double = gdIMaging.GetHeightInches(locImage)
+            Dim oldscaleX As Double = gdImaging.GetWidthInches(locImage)
+            Dim oldscaleY As Double = gdImaging.GetHeightInches(locImage)
             ' Scales the annotation's inch position to page pixels, as in the region handlers,
             ' then shifts it by the fixed offsets shown.
-            x1 = CInt((rect.Left) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth) - CInt(oldscaleX * (20 + 1))
-            y1 = CInt((rect.Top) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight) - CInt(oldscaleY * (2 + 1))
+            x1 = CInt((rect.Left) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth) - CInt(oldscaleX * (20 + 1))
+            y1 = CInt((rect.Top) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight) - CInt(oldscaleY * (2 + 1))
 
-            w1 = (rect.Width) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
-            h1 = (rect.Height) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
-            X = CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
-            Y = CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
+            w1 = (rect.Width) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
+            h1 = (rect.Height) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            X = CInt(rect.Left / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Y = CInt(rect.Top / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
             Width = w1
             Height = h1
 
             ' DrawRectangle paints into the bitmap behind locImage, so the green frame stays in
             ' the image for every later display of it.
-            gdIMaging.DrawRectangle(locImage, x1, y1, w1, h1, 5, Color.Green)
+            gdImaging.DrawRectangle(locImage, x1, y1, w1, h1, 5, Color.Green)
             GdViewerZones.DisplayFromGdPictureImage(locImage)
             Dim item As String
             item = "OCR:" + X.ToString + ":" + Y.ToString + ":" + Width.ToString + ":" + Height.ToString
@@ -896,10 +896,10 @@ Public Class frmIndexSettings
             Dim rect As GdPicture14.Annotations.AnnotationRectangle
 
             rect = TryCast(GdViewerZones.GetAnnotationFromIdx(AnnotationIdx), GdPicture14.Annotations.AnnotationRectangle)
-            X = CInt(rect.Left / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
-            Y = CInt(rect.Top / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
-            Width = CInt(rect.Width / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
-            Height = CInt(rect.Height / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
+            X = CInt(rect.Left / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Y = CInt(rect.Top / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
+            Width = CInt(rect.Width / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth)
+            Height = CInt(rect.Height / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight)
             Dim item As String
             ' Stores the resized annotation's inch values converted to page pixels, as in the
             ' region handlers.
@@ -929,11 +929,11 @@ Public Class frmIndexSettings
             Dim h1 As Integer
             ' Converts inches on the page to page pixels. A left of 1.0 in on an 8.5 in wide page
             ' with PageWidth 850 gives x1 = 100, and assigning to Integer rounds the result.
-            x1 = (leftInches) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
-            y1 = (topInches) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            x1 = (leftInches) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
+            y1 = (topInches) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
 
-            w1 = (widthInches) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
-            h1 = (heightInches) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            w1 = (widthInches) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
+            h1 = (heightInches) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
             Dim item As String
             item = "OCR:" + x1.ToString + ":" + y1.ToString + ":" + w1.ToString + ":" + h1.ToString
 
@@ -960,11 +960,11 @@ Public Class frmIndexSettings
             Dim y1 As Integer
             Dim w1 As Integer
             Dim h1 As Integer
-            x1 = (leftInches) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
-            y1 = (topInches) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            x1 = (leftInches) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
+            y1 = (topInches) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
 
-            w1 = (widthInches) / gdIMaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
-            h1 = (heightInches) / gdIMaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
+            w1 = (widthInches) / gdImaging.GetWidthInches(locImage) * GdViewerZones.PageWidth
+            h1 = (heightInches) / gdImaging.GetHeightInches(locImage) * GdViewerZones.PageHeight
 
             Dim item As String
             item = "OCR:" + x1.ToString + ":" + y1.ToString + ":" + w1.ToString + ":" + h1.ToString

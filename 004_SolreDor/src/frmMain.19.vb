@@ -127,7 +127,7 @@ Partial Public Class frmMain
         intSettingsSmoothingKernel.Value = DocTypeProps.enhanceProps.AdvSmoothKernel
         chkSettingsSimpleThresholding.Checked = DocTypeProps.enhanceProps.SimpleThresholding
 
-        txtBarcodeContainString.Text = DocTypeProps.SplitOnCOntainingString
+        txtBarcodeContainString.Text = DocTypeProps.SplitOnContainingString
         txtBookmarkLayout.Text = DocTypeProps.bookmarkLayout
 
         chkRemoveSeparationSheet.Checked = DocTypeProps.RemoveSepPage

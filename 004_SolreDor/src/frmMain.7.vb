@@ -668,7 +668,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub txtBarcodeContainString_TextChanged(sender As Object, e As EventArgs) Handles txtBarcodeContainString.TextChanged
-        DocTypeProps.SplitOnCOntainingString = txtBarcodeContainString.Text
+        DocTypeProps.SplitOnContainingString = txtBarcodeContainString.Text
     End Sub
 
     Private Sub BarcodeMinLength_ValueChanged(sender As Object, e As EventArgs) Handles BarcodeMinLength.ValueChanged

@@ -182,10 +182,10 @@ Partial Public Class clsWorkerThread
                 ' The setting may hold several alternatives separated by "|". Matching is a
                 ' case-insensitive substring test against the joined list, so "12" also matches
                 ' "A123|".
-                If DocTypePropsArray(_ThreadId).SplitIfContains And Not (IsNothing(DocTypePropsArray(_ThreadId).SplitOnCOntainingString)) Then
+                If DocTypePropsArray(_ThreadId).SplitIfContains And Not (IsNothing(DocTypePropsArray(_ThreadId).SplitOnContainingString)) Then
                     Dim splitvalues() As String
-                    If DocTypePropsArray(_ThreadId).SplitOnCOntainingString.ToLower().Contains("|") Then
-                        splitvalues = DocTypePropsArray(_ThreadId).SplitOnCOntainingString.ToLower.Split("|")
+                    If DocTypePropsArray(_ThreadId).SplitOnContainingString.ToLower().Contains("|") Then
+                        splitvalues = DocTypePropsArray(_ThreadId).SplitOnContainingString.ToLower.Split("|")
                         found = False
                         For items = 0 To splitvalues.Length - 1
                             If mvarBarcodeResult.ToLower.Contains(splitvalues(items).ToLower) Then
@@ -200,7 +200,7 @@ Partial Public Class clsWorkerThread
                     Else
                         ' With a single value, page 1 is never emptied by this check, even when
                         ' the value is absent.
-                        If mvarBarcodeResult.ToLower.Contains(DocTypePropsArray(_ThreadId).SplitOnCOntainingString.ToLower) = False And Not toppage = 1 Then
+                        If mvarBarcodeResult.ToLower.Contains(DocTypePropsArray(_ThreadId).SplitOnContainingString.ToLower) = False And Not toppage = 1 Then
                             'can not find container string on the page so empty barcode result
                             mvarBarcodeResult = ""
                             barcodecount = 0

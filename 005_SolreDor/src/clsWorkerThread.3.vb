@@ -269,7 +269,7 @@ Partial Public Class clsWorkerThread
                     If DocTypeProps.SplitIfContains Then
                         ' Both sides are lowercased and the search string is trimmed, so the match
                         ' ignores case and surrounding spaces.
-                        If InStr(threadPages(pg).Barcodes.ToLower, Trim(DocTypeProps.SplitOnCOntainingString).ToLower, CompareMethod.Text) > 0 Then
+                        If InStr(threadPages(pg).Barcodes.ToLower, Trim(DocTypeProps.SplitOnContainingString).ToLower, CompareMethod.Text) > 0 Then
                             gdpicb.SelectPage(bookMarkNumber)
                             BookMarkAction = gdpicb.NewActionGoTo(PdfDestinationType.PdfDestinationTypeFit, bookMarkNumber, 0.0, 0.0, 0.0, 0.0, 1.0)
                             ' BookmarkParent is never assigned, so these bookmarks sit at the top
@@ -463,7 +463,7 @@ Partial Public Class clsWorkerThread
                     End If
 
                     'contains
-                    If Not confirmedbarcodes = "" And DocTypePropsArray(_ThreadId).SplitIfContains And Not IsNothing(DocTypePropsArray(_ThreadId).SplitOnCOntainingString) Then
+                    If Not confirmedbarcodes = "" And DocTypePropsArray(_ThreadId).SplitIfContains And Not IsNothing(DocTypePropsArray(_ThreadId).SplitOnContainingString) Then
                         newPage1barcodes = Split(confirmedbarcodes, "|")
                         newbarcodeConf = Split(confirmedConf, "|")
                         newbarcodepositions = Split(confirmedbarcodepositions, "|")
@@ -475,7 +475,7 @@ Partial Public Class clsWorkerThread
                         For i As Integer = 0 To newPage1barcodes.Length - 1
                             ' String.Contains compares case-sensitively here. The bookmark split
                             ' check in BookmarkSplits ignores case.
-                            If newPage1barcodes(i).Contains(DocTypePropsArray(_ThreadId).SplitOnCOntainingString) Then
+                            If newPage1barcodes(i).Contains(DocTypePropsArray(_ThreadId).SplitOnContainingString) Then
                                 confirmedbarcodes += newPage1barcodes(i) & "|"
                                 confirmedConf += newbarcodeConf(i) & "|"
                                 confirmedbarcodepositions += newbarcodepositions(i) & "|"

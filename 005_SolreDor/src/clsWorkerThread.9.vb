@@ -132,10 +132,10 @@ Partial Public Class clsWorkerThread
                             threadPages(selPage).OCRText = ocrResults(x)
                             ocrResults(x) = GetRegexExpression(inFields(x).RegexRule, ocrResults(x))
                             ocrResults(x) = CleanupResults(ocrResults(x), DocTypePropsArray(ThreadId).SplitIfContains,
-                                                DocTypePropsArray(ThreadId).SplitOnCOntainingString) 'Remove any extraneous spaces after regex
+                                                DocTypePropsArray(ThreadId).SplitOnContainingString) 'Remove any extraneous spaces after regex
                         Else
                             ocrResults(x) = CleanupResults(ocrResults(x), DocTypePropsArray(ThreadId).SplitIfContains,
-                            DocTypePropsArray(ThreadId).SplitOnCOntainingString)
+                            DocTypePropsArray(ThreadId).SplitOnContainingString)
                         End If
                         If IsNothing(ocrResults(x)) Then ocrResults(x) = ""
                         ' Every OCRed zone appends exactly one confidence entry, keeping the list
@@ -159,7 +159,7 @@ Partial Public Class clsWorkerThread
                         threadPages(selPage).RotationAngle = attempt1Angle
                     Else
                         ocrResults(x) = CleanupResults(ocrResults(x), DocTypePropsArray(ThreadId).SplitIfContains,
-                        DocTypePropsArray(ThreadId).SplitOnCOntainingString)
+                        DocTypePropsArray(ThreadId).SplitOnContainingString)
                     End If
                 Next
                 ' Zone values "INV1", "", "42" with levels 80, 0, 75 build "INV1||42|" and
@@ -259,7 +259,7 @@ Partial Public Class clsWorkerThread
                         ocrResults(selFields) = StartOCR(GD2(selFields), selFields, attempt1Level, attempt1Angle, inFields(selFields).ocrChars)
                     End If
                     ocrResults(selFields) = CleanupResults(ocrResults(selFields), DocTypePropsArray(ThreadId).SplitIfContains,
-                    DocTypePropsArray(ThreadId).SplitOnCOntainingString) 'Remove Extraneous blank lines
+                    DocTypePropsArray(ThreadId).SplitOnContainingString) 'Remove Extraneous blank lines
                     If DocTypePropsArray(_ThreadId).enhanceProps.zoneRemoveSpaces And ocrResults(selFields).Length > 0 Then ocrResults(selFields) = Replace(ocrResults(selFields), " ", "")
                     If attempt1Angle > 0 Then 'Test the rotation performed. If Greater than 0 then test
                         Select Case attempt1Angle

@@ -600,10 +600,10 @@ Partial Public Class clsWorkerThread
                 If MiningProps(_ThreadId).BarcodeMining Then
                     ' This writes to the shared DocTypePropsArray entry, so the replacement "|"
                     ' stays in effect for later pages and for later documents on this thread.
-                    If DocTypePropsArray(_ThreadId).BarDelimiter = DocTypePropsArray(_ThreadId).SplitOnCOntainingString Then
-                        DocTypePropsArray(_ThreadId).SplitOnCOntainingString = "|"
+                    If DocTypePropsArray(_ThreadId).BarDelimiter = DocTypePropsArray(_ThreadId).SplitOnContainingString Then
+                        DocTypePropsArray(_ThreadId).SplitOnContainingString = "|"
                     End If
-                    If DocTypePropsArray(_ThreadId).SplitIfContains And InStr(strBarData.ToLower, Trim(DocTypePropsArray(_ThreadId).SplitOnCOntainingString).ToLower, CompareMethod.Text) > 0 Then
+                    If DocTypePropsArray(_ThreadId).SplitIfContains And InStr(strBarData.ToLower, Trim(DocTypePropsArray(_ThreadId).SplitOnContainingString).ToLower, CompareMethod.Text) > 0 Then
                         barcodefound = True
                     End If
                 End If
