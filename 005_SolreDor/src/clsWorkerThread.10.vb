@@ -47,7 +47,7 @@ Partial Public Class clsWorkerThread
 
             'the document type holds the barcode types to search as flags
             mvarBCType = CStr(DocTypePropsArray(_ThreadId).Type)
-            If (CLng(mvarBCType) And 1) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.Code39) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadCode39 = True
             End If
             If (DocTypePropsArray(_ThreadId).Type And 2) <> 0 Then
@@ -56,13 +56,13 @@ Partial Public Class clsWorkerThread
             If (DocTypePropsArray(_ThreadId).Type And 3) <> 0 Then
                 oBarCodeUtils(_ThreadId).Code39NeedStartStop = True
             End If
-            If (CLng(mvarBCType) And 2) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.UPC) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadEAN13 = True
                 oBarCodeUtils(_ThreadId).ReadEAN8 = True
                 oBarCodeUtils(_ThreadId).ReadUPCA = True
                 oBarCodeUtils(_ThreadId).ReadUPCE = True
             End If
-            If (CLng(mvarBCType) And 4) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.Code128) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadCode128 = True
             End If
             If (CLng(mvarBCType) And 8) <> 0 Then
@@ -71,19 +71,19 @@ Partial Public Class clsWorkerThread
             If (CLng(mvarBCType) And 16) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadCode25ni = True
             End If
-            If (CLng(mvarBCType) And 32) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.CODABAR) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadCodabar = True
             End If
-            If (CLng(mvarBCType) And 64) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.PatchCode) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadPatchCodes = True
             End If
-            If (CLng(mvarBCType) And 128) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.PDF417) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadPDF417 = True
             End If
-            If (CLng(mvarBCType) And 256) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.DataMatrix) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadDataMatrix = True
             End If
-            If (CLng(mvarBCType) And 512) <> 0 Then
+            If (CLng(mvarBCType) And Classes.Enums.BarcodeType.QRCode) <> 0 Then
                 oBarCodeUtils(_ThreadId).ReadQRCode = True
             End If
 
