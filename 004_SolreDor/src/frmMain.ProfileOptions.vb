@@ -1,7 +1,7 @@
 Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
-    ' The handlers of the profile controls that 005's main window offers (005 frmMain.21), and the
+    ' The handlers of the profile controls that 005's main window offers (005 frmMain.HelpTilesAndCloud), and the
     ' ones for the same controls that no part wrote.
     Dim oathfield1 As String = ""
     Dim oathfield2 As String = ""

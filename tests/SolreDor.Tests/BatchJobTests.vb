@@ -14,7 +14,7 @@ Public Class BatchJobTests
     ''' watched) and audits to MariaDB; the program's INI and the profile INIs are removed after.
     ''' </summary>
     Friend Shared Sub Isolated(profiles As String(), body As Action)
-        ' a fresh settings file where the main window's load looks for it (frmMain.4), the one in use kept aside
+        ' a fresh settings file where the main window's load looks for it (frmMain.LoadAndLicensing), the one in use kept aside
         Dim conn As String = indexConnString, ini As String = DefaultiniFile, db As String = App_Path() & "EldaDorComposer.mdb"
         If File.Exists(db) Then File.Move(db, db & ".kept")
         indexConnString = "Provider=Microsoft.Jet.OLEDB.4.0; Data Source=" & db & "; User Id=; Password="
