@@ -59,9 +59,9 @@ namespace CloudStorage
 
 		public override async Task DisconnectAsync()
 		{
-			if (this.connectionPool.I())
+			if (this.http2Session.I())
 			{
-				await this.connectionPool.mf();
+				await this.http2Session.mf();
 			}
 			// HTTP/3 closes through its session instead of the base disconnect.
 			if (this.httpVersion.Equals("3.0"))
@@ -159,17 +159,17 @@ namespace CloudStorage
 			this.ResetCounters();
 			this.foo = true;
 			this.ExtraHeaders.Clear();
-			this.chunkReader.v();
-			this.Cookies = "";
+			this.contentCodec.v();
+			this.ResponseStatusLine = "";
 			this.redirectLocation = "";
 			this.contentType = "";
 			this.ResponseCode = 0;
-			this.encodedBody.Reset();
+			this.responseHeaderBytes.Reset();
 			this.FlushBuffer();
 			await this.SendHeadersAsync(true);
 			this.ApplyProxyAuth();
 			this.ValidateHttpVersion(this.httpVersion);
-			this.responseBody = this.httpVersion;
+			this.activeHttpVersion = this.httpVersion;
 			this.g("");
 			this.boundary = "";
 			this.proxyAuthenticate = "";
@@ -233,7 +233,7 @@ namespace CloudStorage
 			if (!this.IsConnected())
 			{
 				string method = this.encoding;
-				this.requestCount = (method.Equals("PUT") ? 5 : 2);
+				this.activeAction = (method.Equals("PUT") ? 5 : 2);
 				this.allowCompression = true;
 				this.foo = true;
 				await this.SendHeadersAsync(method);

@@ -59,8 +59,8 @@ namespace CloudStorage {
 		private string authorizationString = "";
 
 		// Second names of the readable half's fields.
-		private int foi { get { return requestCount; } set { requestCount = value; } }
-		private int fok { get { return ResponseSize; } set { ResponseSize = value; } }
+		private int foi { get { return activeAction; } set { activeAction = value; } }
+		private int fok { get { return bodyFraming; } set { bodyFraming = value; } }
 		private long fom { get { return contentLength; } set { contentLength = value; } }
 		private long fon { get { return totalBytes; } set { totalBytes = value; } }
 		private long Q { get { return byteCounter; } set { byteCounter = value; } }
@@ -73,12 +73,12 @@ namespace CloudStorage {
 		private bool fpc { get { return isSending; } set { isSending = value; } }
 		private bool fpd { get { return isChunkedEncoding; } set { isChunkedEncoding = value; } }
 		private string fpe { get { return redirectLocation; } set { redirectLocation = value; } }
-		private string fpf { get { return referer; } set { referer = value; } }
+		private string fpf { get { return authUser; } set { authUser = value; } }
 		private string fpg { get { return authorization; } set { authorization = value; } }
 		private string fpi { get { return acceptEncoding; } set { acceptEncoding = value ?? ""; } }
-		private string fpn { get { return Cookies; } set { Cookies = value; } }
+		private string fpn { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
 		private string fpo { get { return httpVersion; } }
-		private string fpp { get { return accept; } }
+		private string fpp { get { return userAgentHeader; } }
 		private bool fps { get { return isResuming; } set { isResuming = value; } }
 		private string fpu { get { return boundary; } set { boundary = value; } }
 		private string fpv { get { return proxyAuthenticate; } set { proxyAuthenticate = value; } }
@@ -90,52 +90,52 @@ namespace CloudStorage {
 		private bool fqb { get { return keepConnection; } set { keepConnection = value; } }
 		private bool fqc { get { return keepDigestState; } set { keepDigestState = value; } }
 		private DigestAuth fqd { get { return digestAuth; } }
-		private Http2ClientSession Http2Session { get { return connectionPool; } }
+		private Http2ClientSession Http2Session { get { return http2Session; } }
 		private Http3Connection Http3Session { get { return http3Session; } }
 		private int fqh { get { return port; } }
 		private string fql { get { return contentType2; } }
 		private string fqn { get { return requestMethod; } }
 		private string fqo { get { return cacheKey; } set { cacheKey = value; } }
-		private long fqp { get { return contentLength2; } set { contentLength2 = value < 0 ? 0 : value; } }
+		private long fqp { get { return maxResponseSize; } set { maxResponseSize = value < 0 ? 0 : value; } }
 		private ObjectList2 fqr { get { return cookieJar; } }
-		private ByteBuffer3 fqs { get { return encodedBody; } }
+		private ByteBuffer3 fqs { get { return responseHeaderBytes; } }
 		private ByteBuffer3 fqt { get { return outputBuffer; } }
 		private ProxyData fqv { get { return ProxySettings; } }
 		private int fqx { get { return cookieIndex; } set { cookieIndex = value; } }
 		private int fqy { get { return lastCookieIndex; } set { lastCookieIndex = value; } }
 		private ObjectList2 fqz { get { return ExtraHeaders; } }
-		private ContentDecoder fra { get { return chunkReader; } }
+		private ContentDecoder fra { get { return contentCodec; } }
 		private int frd { get { return chunkSize; } set { chunkSize = value; } }
 		private bool frf { get { return allowSameUrl; } set { allowSameUrl = value; } }
 		private bool frh { get { return isHeadRequest; } set { isHeadRequest = value; } }
 		private ConnectionPool frl { get { return connectionPool2; } }
 		private int LogLevel { get { return httpLogLevel; } }
 		private string fow { get { return proxyUrl; } }
-		private string fox { get { return host; } }
+		private string fox { get { return urlScheme; } }
 		private string foy { get { return serverHost; } }
-		private string foz { get { return referrer; } }
+		private string foz { get { return urlPath; } }
 		private string el { get { return HttpsScheme; } }
 		private string eM { get { return cookieHeader; } set { cookieHeader = value ?? ""; } }
 		private string ev { get { return lastResponseLine; } set { lastResponseLine = value; } }
 		private string w { get { return rangeHeader; } }
 		protected internal byte[] c { get { return RequestBody; } set { RequestBody = value; } }
-		private new string X { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private new string X { get { return activeHttpVersion; } set { activeHttpVersion = value ?? ""; } }
 		private bool B { get { return closeAfterRequest; } set { closeAfterRequest = value; } }
 		private bool pd { get { return sendProxyInfo; } set { sendProxyInfo = value; } }
 		private int ggw { get { return defaultPort; } set { defaultPort = value; } }
 
 		// The readable names of the platform (HttpWebRequest) path in HttpRequestSender.Dispatch.cs.
 		private const int TimeoutScale = 1000;
-		private string UrlScheme { get { return host; } }
+		private string UrlScheme { get { return urlScheme; } }
 		private string UrlHost { get { return serverHost; } }
 		private int UrlPort { get { return port; } }
-		private string UrlPath { get { return referrer; } }
+		private string UrlPath { get { return urlPath; } }
 		private int AuthScheme { get { return ggt; } }
 		private string AuthorizationValue { get { return authorization; } }
-		private string UserName { get { return StripDomain(referer); } }
-		private string Password { get { return acceptHeader; } }
+		private string UserName { get { return StripDomain(authUser); } }
+		private string Password { get { return authPassword; } }
 		/// <summary>The domain of a "DOMAIN\user" user name.</summary>
-		private string Domain { get { int slash = referer.IndexOf('\\'); return slash < 0 ? "" : referer.Substring(0, slash); } }
+		private string Domain { get { int slash = authUser.IndexOf('\\'); return slash < 0 ? "" : authUser.Substring(0, slash); } }
 		private int FollowRedirects { get { return maxRedirects; } }
 		private bool UseChunkedTransfer { get { return isChunked; } }
 		private bool UseKeepAlive { get { return keepAlive; } }
@@ -144,7 +144,7 @@ namespace CloudStorage {
 		private string RequestContentType { get { return contentType2; } }
 		private byte[] RequestHeaderBytes { get { return RequestBody; } set { RequestBody = value; } }
 		private FirewallData Firewall { get { if (firewallData == null) firewallData = new FirewallData(); return firewallData; } }
-		private ContentDecoder PostDataCompression { get { return chunkReader; } }
+		private ContentDecoder PostDataCompression { get { return contentCodec; } }
 		private IAuthMethod UploadStream { get { return uploadStream; } }
 		private bool CloseStreamAfterTransfer { get { return this.AutoCloseStreams; } }
 		private string AttachedFile { get { return base.k; } }
@@ -153,17 +153,17 @@ namespace CloudStorage {
 		private byte[] PostData { get { return postData; } }
 		private ByteBuffer3 UploadSink { get { return RequestStream; } }
 		private bool FireEmptyTransfers { get { return trackProgress; } }
-		private string StatusLine { get { return Cookies; } set { Cookies = value; } }
-		private ByteBuffer3 ResponseHeaderBuffer { get { return encodedBody; } }
+		private string StatusLine { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
+		private ByteBuffer3 ResponseHeaderBuffer { get { return responseHeaderBytes; } }
 		private TextDecoder ResponseCharset { get { return awn; } }
 		private ByteBuffer3 ResponseSink { get { return outputBuffer; } }
 		private int ResponseMode { get { return fol; } set { fol = value; } }
 		private string ResponseFile { get { return base.j; } }
 		private long BytesDownloaded { get { return totalBytes; } set { totalBytes = value; } }
 		private long TotalBytesReceived { get { return byteCounter; } set { byteCounter = value; } }
-		private long ContentLimit { get { return contentLength2; } }
+		private long ContentLimit { get { return maxResponseSize; } }
 		private string RequestHttpVersion { get { return httpVersion; } }
-		private string ActiveHttpVersion { get { return responseBody; } set { responseBody = value ?? ""; } }
+		private string ActiveHttpVersion { get { return activeHttpVersion; } set { activeHttpVersion = value ?? ""; } }
 		private bool UsePlatformHttpClient { get { return fpq; } }
 
 		private static string StripDomain(string user) {
@@ -215,7 +215,7 @@ namespace CloudStorage {
 		protected internal void t(string location, bool[] accept) { NotifyRedirect(location, accept); }
 		private void g(string url, bool redirect) { SetUrlInternal(url, redirect); }
 		private int ef() { return GetAuthScheme(); }
-		private string eh() { return GetReferrer(); }
+		private string eh() { return GetUrlPath(); }
 		private byte[] eS() { return GetResponseBody(); }
 		protected internal string ek() { return GetContentType(); }
 		private Cookie iK(int index) { return GetCookie(index); }
@@ -231,7 +231,7 @@ namespace CloudStorage {
 		protected internal int y() { return GetLogLevel(); }
 		protected internal void y(int level) { SetLogLevel(level); }
 		protected internal string ReadStatusLine() { return GetStatusLine(); }
-		protected internal string tL() { return GetEncodedBody(); }
+		protected internal string tL() { return GetResponseHeaderText(); }
 		protected internal byte[] GetResponseBytes() { return GetRawBody(); }
 		protected internal string em() { return GetCookieHeader(); }
 		protected internal void Lz(bool enabled) { EnableCookies(enabled); }
@@ -264,9 +264,9 @@ namespace CloudStorage {
 		private string M() { return base.j; }
 		private void Jm(bool secure) { isSecure = secure; }
 		/// <summary>The user (of Basic, Digest and NTLM authorization).</summary>
-		protected internal void SetUser(string user) { referer = user ?? ""; }
+		protected internal void SetUser(string user) { authUser = user ?? ""; }
 		/// <summary>The password.</summary>
-		protected internal void @in(string password) { acceptHeader = password ?? ""; }
+		protected internal void @in(string password) { authPassword = password ?? ""; }
 		protected internal string e() { return authorizationString.Length > 0 ? authorizationString : authorization; }
 		protected internal void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
 		private void @or(bool streaming) { uploadStreaming = streaming; }
@@ -525,7 +525,7 @@ namespace CloudStorage {
 		/// <summary>The response body's mode: 1 kept in memory, 2 written to the target stream, 0 dropped.</summary>
 		protected internal int J() { return fol; }
 		/// <summary>The response body's framing: 0 none yet, 1 Content-Length, 2 chunked.</summary>
-		protected internal new int n() { return ResponseSize; }
+		protected internal new int n() { return bodyFraming; }
 		/// <summary>The bytes transferred so far in the direction of the last transfer event.</summary>
 		protected internal new long b() { return lastTransferred; }
 

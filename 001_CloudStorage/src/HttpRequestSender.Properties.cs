@@ -19,7 +19,7 @@ namespace CloudStorage
 		// Methods
 		private void CheckResponseStatus()
 		{
-			string statusCode = this.ParseStatusCode(this.Cookies);
+			string statusCode = this.ParseStatusCode(this.ResponseStatusLine);
 			// Authentication checks run before the status checks, so a challenge under scheme 3
 			// reports 160 rather than the generic 151.
 			if (this.boundary.Length > 0 && this.ggt == 3)
@@ -29,19 +29,19 @@ namespace CloudStorage
 			// A range request accepts only 206. A 200 is rejected here even though the next check
 			// would pass it.
 			if (this.rangeHeader.Length > 0 && !statusCode.Equals("206"))
-				throw new ApiException(151, "HTTP protocol error. " + statusCode + " " + this.ParseStatusMessage(this.Cookies));
+				throw new ApiException(151, "HTTP protocol error. " + statusCode + " " + this.ParseStatusMessage(this.ResponseStatusLine));
 			// Any 2xx and 101 pass; everything else throws below.
 			if (!statusCode.StartsWith("2", StringComparison.Ordinal) && !statusCode.Equals("101"))
 			{
 				// For 304 and 305 while requestCount is 1 or 3, the recorded redirect target is
 				// dropped.
-				if ((this.requestCount == 1 || this.requestCount == 3) && (statusCode.Equals("304") || statusCode.Equals("305")))
+				if ((this.activeAction == 1 || this.activeAction == 3) && (statusCode.Equals("304") || statusCode.Equals("305")))
 					this.redirectLocation = "";
 				// && binds tighter than ||, so a 303 always enters this block, while a 302 enters
 				// only when isChunkedEncoding is set.
 				if (statusCode.Equals("303") || statusCode.Equals("302") && this.isChunkedEncoding)
 				{
-					this.requestCount = 1;
+					this.activeAction = 1;
 					this.emptyBytes = CharsetHolder.awa;
 					if (this.AutoCloseStreams && this.uploadStream != null)
 					{
@@ -55,7 +55,7 @@ namespace CloudStorage
 					}
 					this.uploadStream = null;
 				}
-				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.Cookies, this.Cookies.IndexOf(' ') + 1) + ".";
+				string message = "HTTP protocol error. " + StringUtil2.SubstringFrom(this.ResponseStatusLine, this.ResponseStatusLine.IndexOf(' ') + 1) + ".";
 				// 407 gets its own code 157 so proxy failures can be told apart.
 				if (statusCode.Equals("407"))
 					throw new ApiException(157, "Proxy error: " + message);
@@ -125,14 +125,14 @@ namespace CloudStorage
 			{
 				int code = int.Parse(value.Trim());
 				string reason = ConnectionContext.q(code);
-				this.Cookies = "HTTP/" + this.GetHttpVersion() + " " + value + " " + reason;
+				this.ResponseStatusLine = "HTTP/" + this.GetHttpVersion() + " " + value + " " + reason;
 				this.WriteLog(this.GetHttpVersion(), code, reason);
 			}
 			else if (name.StartsWith("location", StringComparison.Ordinal) && this.maxRedirects != 0)
 			{
 				try
 				{
-					if (this.ParseStatusCode(this.Cookies).StartsWith("3", StringComparison.Ordinal))
+					if (this.ParseStatusCode(this.ResponseStatusLine).StartsWith("3", StringComparison.Ordinal))
 						this.redirectLocation = value;
 				}
 				catch (ApiException)
@@ -205,17 +205,17 @@ namespace CloudStorage
 				// gzip is tested first, so "gzip, deflate" selects gzip. This branch runs only
 				// while autoRedirect, the field behind SetDecodingEnabled, is true.
 				if (loweredEncoding.IndexOf("gzip", StringComparison.Ordinal) > -1)
-					this.chunkReader.SetEncoding("gzip");
+					this.contentCodec.SetEncoding("gzip");
 				else if (loweredEncoding.IndexOf("deflate", StringComparison.Ordinal) > -1)
-					this.chunkReader.SetEncoding("deflate");
+					this.contentCodec.SetEncoding("deflate");
 			}
-			else if (name.StartsWith("content-length", StringComparison.Ordinal) && this.ResponseSize == 0)
+			else if (name.StartsWith("content-length", StringComparison.Ordinal) && this.bodyFraming == 0)
 			{
 				try
 				{
 					this.contentLength = this.ParseNumber(value.Trim(), 10);
 					this.transferCounters[1].total = this.contentLength;
-					this.ResponseSize = 1; // Content-Length
+					this.bodyFraming = 1; // Content-Length
 				}
 				catch (ApiException ex)
 				{
@@ -234,7 +234,7 @@ namespace CloudStorage
 			else if (name.StartsWith("transfer-encoding", StringComparison.Ordinal))
 			{
 				if (StringUtil2.EqualsIgnoreCase(value.Trim(), "chunked"))
-					this.ResponseSize = 2;
+					this.bodyFraming = 2;
 			}
 			else if (name.StartsWith("content-type", StringComparison.Ordinal))
 			{
@@ -287,11 +287,11 @@ namespace CloudStorage
 			if (!this.closeAfterRequest)
 			{
 				this.port = this.defaultPort;
-				this.host = this.Scheme;
+				this.urlScheme = this.Scheme;
 				this.serverHost = "";
 			}
 			this.emptyBytes = CharsetHolder.awa;
-			this.cacheKey = this.rangeHeader = this.redirectLocation = this.encoding = base.j = base.k = this.Cookies = this.requestMethod = this.cookieHeader = this.contentType2 = this.acceptLanguage = this.accept = this.cookieDomain = this.contentType = this.connectionName = this.referrer = this.proxyUrl = "";
+			this.cacheKey = this.rangeHeader = this.redirectLocation = this.encoding = base.j = base.k = this.ResponseStatusLine = this.requestMethod = this.cookieHeader = this.contentType2 = this.acceptLanguage = this.userAgentHeader = this.cookieDomain = this.contentType = this.connectionName = this.urlPath = this.proxyUrl = "";
 			this.digestAuth.I();
 			this.proxyDigestAuth.I();
 			// Same rule as SetAuthScheme: only schemes 4 and 5 set followRedirects.
@@ -304,22 +304,22 @@ namespace CloudStorage
 			// acceptHeader and referer survive only when connectionPool2 exists, its HasToken() holds
 			// and reuseSession is set.
 			if (!(this.connectionPool2 != null && this.connectionPool2.HasToken()) || !this.reuseSession)
-				this.acceptHeader = (this.referer = "");
+				this.authPassword = (this.authUser = "");
 			this.authorization = "";
 			this.cookieJar.Clear();
 			this.ExtraHeaders.Clear();
 			if (!this.closeAfterRequest)
 			{
-				this.connectionPool.ResetState();
+				this.http2Session.ResetState();
 				if (this.http3Session != null)
 					this.http3Session.CreateTransport();
 			}
-			this.chunkReader.Reset();
+			this.contentCodec.Reset();
 		}
 
 		public virtual int GetState()
 		{
-			return this.requestCount;
+			return this.activeAction;
 		}
 
 		internal override void ResetCounters()
@@ -328,7 +328,7 @@ namespace CloudStorage
 			this.contentLength = 0L;
 			this.totalBytes = 0L;
 			this.byteCounter = 0L;
-			this.ResponseSize = 0;
+			this.bodyFraming = 0;
 			this.RedirectCount = 0;
 			if (this.RequestStream != null)
 				this.RequestStream.Reset();
@@ -336,7 +336,7 @@ namespace CloudStorage
 
 		public bool IsIdle()
 		{
-			return this.requestCount == 0;
+			return this.activeAction == 0;
 		}
 
 		/// <summary>
@@ -436,12 +436,12 @@ namespace CloudStorage
 			if (url.Length == 0)
 			{
 				this.proxyUrl = "";
-				this.host = this.Scheme;
+				this.urlScheme = this.Scheme;
 				this.serverHost = "";
 				this.port = this.defaultPort;
-				this.referrer = "";
-				this.referer = "";
-				this.acceptHeader = "";
+				this.urlPath = "";
+				this.authUser = "";
+				this.authPassword = "";
 			}
 			else
 			{
@@ -456,10 +456,10 @@ namespace CloudStorage
 					}
 					// Result slots start from the current target, so ApplyRedirect begins with
 					// these values.
-					hostResult[0] = this.host;
+					hostResult[0] = this.urlScheme;
 					serverHostResult[0] = this.serverHost;
 					portResult[0] = this.port;
-					pathResult[0] = this.referrer;
+					pathResult[0] = this.urlPath;
 				}
 				else
 				{
@@ -476,16 +476,16 @@ namespace CloudStorage
 				}
 				this.proxyUrl = url;
 				this.ApplyRedirect(url, hostResult, serverHostResult, pathResult, refererResult, acceptResult, portResult, redirect);
-				this.referrer = pathResult[0];
+				this.urlPath = pathResult[0];
 				bool reconnected = false;
 				// See if we need to disconnect because of remote server change.
-				if (!(StringUtil2.EqualsIgnoreCase(this.host, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
+				if (!(StringUtil2.EqualsIgnoreCase(this.urlScheme, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
 				{
 					AsyncHelper.RunSync(this.f(false, false));
 					reconnected = true;
 				}
 				if (hostResult[0].Length > 0)
-					this.host = hostResult[0];
+					this.urlScheme = hostResult[0];
 				if (serverHostResult[0].Length > 0)
 					this.SetTargetHost(serverHostResult[0]);
 				if (portResult[0] != 0)
@@ -497,7 +497,7 @@ namespace CloudStorage
 				// only on the same server with keepDigestState set.
 				this.proxyDigestAuth.I();
 				// Restore for further processing.
-				this.host = hostResult[0];
+				this.urlScheme = hostResult[0];
 				this.SetTargetHost(serverHostResult[0]);
 				this.port = portResult[0];
 
@@ -506,8 +506,8 @@ namespace CloudStorage
 				// with empty results.
 				if (!((!redirect || this.maxRedirects == 1) && refererResult[0].Length <= 0) || acceptResult[0].Length > 0)
 				{
-					this.referer = refererResult[0];
-					this.acceptHeader = acceptResult[0];
+					this.authUser = refererResult[0];
+					this.authPassword = acceptResult[0];
 				}
 				if (!redirect)
 				{
@@ -559,9 +559,9 @@ namespace CloudStorage
 			return this.port;
 		}
 
-		public string GetReferrer()
+		public string GetUrlPath()
 		{
-			return this.referrer;
+			return this.urlPath;
 		}
 
 		public ProxyData GetProxyInfo()
@@ -690,7 +690,7 @@ namespace CloudStorage
 						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
 						this.proxyDigestAuth.K(this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword());
-						this.proxyDigestAuth.g(this.cacheKey, this.GetReferrer(), this.GetResponseBody());
+						this.proxyDigestAuth.g(this.cacheKey, this.GetUrlPath(), this.GetResponseBody());
 						this.ProxySettings.authorizationValue = this.proxyDigestAuth.C();
 					}
 				break;
@@ -743,24 +743,24 @@ namespace CloudStorage
 			this.allowRedirect = enabled;
 		}
 
-		public virtual string GetReferer()
+		public virtual string GetAuthUser()
 		{
-			return this.referer;
+			return this.authUser;
 		}
 
-		public virtual void SetReferer(string value)
+		public virtual void SetAuthUser(string value)
 		{
-			this.referer = StringUtil2.Normalize(value);
+			this.authUser = StringUtil2.Normalize(value);
 		}
 
-		public virtual string GetAcceptHeader()
+		public virtual string GetAuthPassword()
 		{
-			return this.acceptHeader;
+			return this.authPassword;
 		}
 
-		public virtual void SetAcceptHeader(string value)
+		public virtual void SetAuthPassword(string value)
 		{
-			this.acceptHeader = StringUtil2.Normalize(value);
+			this.authPassword = StringUtil2.Normalize(value);
 		}
 
 		public virtual void SetAuthorization(string value)
@@ -783,29 +783,29 @@ namespace CloudStorage
 			if (this.ggt != value)
 			{
 				this.ggt = value;
-				this.authorization = (this.acceptHeader = (this.referer = ""));
+				this.authorization = (this.authPassword = (this.authUser = ""));
 			}
 			this.followRedirects = this.ggt == 4 || this.ggt == 5;
 		}
 
 		public virtual string GetUserAgent()
 		{
-			return this.accept;
+			return this.userAgentHeader;
 		}
 
 		public virtual void SetUserAgent(string value)
 		{
-			this.accept = (((object)value) != null) ? value : "";
+			this.userAgentHeader = (((object)value) != null) ? value : "";
 		}
 
-		public string GetContentDisposition()
+		public string GetFirewallUserAgent()
 		{
-			return this.contentDisposition;
+			return this.firewallUserAgent;
 		}
 
-		public void SetContentDisposition(string value)
+		public void SetFirewallUserAgent(string value)
 		{
-			this.contentDisposition = (((object)value) != null) ? value : "";
+			this.firewallUserAgent = (((object)value) != null) ? value : "";
 		}
 
 		public string GetCookieDomain()
@@ -830,7 +830,7 @@ namespace CloudStorage
 
 		public string GetStatusLine()
 		{
-			return this.Cookies;
+			return this.ResponseStatusLine;
 		}
 
 		public bool HasBody()
@@ -885,7 +885,7 @@ namespace CloudStorage
 		public void SetMaxResponseSize(long value)
 		{
 			// Negative values are clamped to 0.
-			this.contentLength2 = (value >= 0L) ? value : 0L;
+			this.maxResponseSize = (value >= 0L) ? value : 0L;
 		}
 
 		public ObjectList2 GetRequestCookies()
@@ -924,9 +924,9 @@ namespace CloudStorage
 			return this.outputBuffer.ToArray();
 		}
 
-		public string GetEncodedBody()
+		public string GetResponseHeaderText()
 		{
-			return this.encodedBody.ToRawString();
+			return this.responseHeaderBytes.ToRawString();
 		}
 
 		public long GetTotalBytes()

@@ -99,7 +99,7 @@ namespace CloudStorage
 						int[] ports = new int[] { fqh };
 						string[] paths = new string[] { foz };
 						string[] schemes = new string[] { fpf };
-						string[] queries = new string[] { acceptHeader };
+						string[] queries = new string[] { authPassword };
 						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
 						isRedirect = StringUtil2.EqualsIgnoreCase(fox, originalHosts[0]);
 						break;
@@ -351,20 +351,20 @@ namespace CloudStorage
 			{
 				case 0:
 					fpg = "";
-					if (fpf.Length != 0 || acceptHeader.Length != 0)
+					if (fpf.Length != 0 || authPassword.Length != 0)
 					{
 						if (trace) WriteVerbose("AuthScheme: Basic", "Info");
-						fpg = "Basic " + StringUtil2.EncodeAs(1, fpf + ":" + acceptHeader);
+						fpg = "Basic " + StringUtil2.EncodeAs(1, fpf + ":" + authPassword);
 					}
 					break;
 				case 1:
 					fpg = "";
 					// Digest needs a user name or password, plus either a server challenge (fpu)
 					// or fqc.
-					if ((fpf.Length != 0 || acceptHeader.Length != 0) && (fpu.Length > 0 || fqc))
+					if ((fpf.Length != 0 || authPassword.Length != 0) && (fpu.Length > 0 || fqc))
 					{
 						if (trace) WriteVerbose("AuthScheme: Digest", "Info");
-						fqd.K(fpf, acceptHeader);
+						fqd.K(fpf, authPassword);
 						fqd.g(fqo, eh(), eS());
 						fpg = fqd.C();
 					}
@@ -375,7 +375,7 @@ namespace CloudStorage
 					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
 					{
 						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
-						fpg = fpw + " " + D(fpw, fpf, acceptHeader, foy, fpx);
+						fpg = fpw + " " + D(fpw, fpf, authPassword, foy, fpx);
 						if (trace) WriteVerbose(this.S(), "Info");
 					}
 					break;
@@ -393,7 +393,7 @@ namespace CloudStorage
 							// an e value.
 							if (StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()) && StringUtil2.IsNullOrEmpty(frl.GetCacheFile()))
 							{
-								frl.SetPassword(acceptHeader);
+								frl.SetPassword(authPassword);
 							}
 							frl.SetServicePrincipal(spn);
 							frl.SetUser(fpf);
@@ -411,7 +411,7 @@ namespace CloudStorage
 						}
 						else
 						{
-							fpg = D("Negotiate", fpf, acceptHeader, spn, fpx);
+							fpg = D("Negotiate", fpf, authPassword, spn, fpx);
 							if (trace) WriteVerbose(this.S(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is

@@ -7,9 +7,9 @@ namespace CloudStorage {
 	//Implementation of HTTP Connection
 	internal partial class HttpRequestSender : FormUploader
 	{
-		private int requestCount = 0;
+		private int activeAction = 0;
 		protected internal int ResponseCode = 0;
-		private int ResponseSize = 0;
+		private int bodyFraming = 0;
 		protected internal int RedirectCount = 0;
 		private long contentLength = 0L;
 		private long totalBytes = 0L;
@@ -24,9 +24,9 @@ namespace CloudStorage {
 		private bool isChunked = false;
 		private bool keepConnection = true;
 		private string proxyUrl = "";
-		private string host = "";
+		private string urlScheme = "";
 		private string serverHost = "";
-		private string referrer = "";
+		private string urlPath = "";
 		private CodecOptions authOptions = null;
 		private bool allowRedirect = false;
 		private bool allowPersistence = true;
@@ -34,20 +34,20 @@ namespace CloudStorage {
 		private bool isChunkedEncoding = false;
 		private int maxRedirects = 0;
 		private string redirectLocation = "";
-		private string referer = "";
-		private string acceptHeader = "";
+		private string authUser = "";
+		private string authPassword = "";
 		private string authorization = "";
 		private string cookieDomain = "";
 		private string acceptEncoding = "gzip, deflate";
-		private string accept = "";
+		private string userAgentHeader = "";
 		private string acceptLanguage = "";
 		private string contentType2 = "";
 		private string cookieHeader = "";
 		private string requestMethod = "";
-		protected internal string Cookies = "";
+		protected internal string ResponseStatusLine = "";
 		private string httpVersion = "1.1";
-		private string contentDisposition = "IPWorks HTTP Component - www.nsoftware.com";
-		private string responseBody = "";
+		private string firewallUserAgent = "IPWorks HTTP Component - www.nsoftware.com";
+		private string activeHttpVersion = "";
 		private bool bodyExpected = false;
 		private bool abortPending = false;
 		private bool useHttps = false;
@@ -64,7 +64,7 @@ namespace CloudStorage {
 		private bool keepDigestState = false;
 		private DigestAuth digestAuth = new DigestAuth();
 		private DigestAuth proxyDigestAuth = new DigestAuth();
-		private Http2ClientSession connectionPool = null;
+		private Http2ClientSession http2Session = null;
 		private Http3Connection http3Session = null;
 		private int port = 80;
 		private int defaultPort = 80;
@@ -76,12 +76,12 @@ namespace CloudStorage {
 		private string lastRequestHost = "";
 		private string encoding = "";
 		private string cacheKey = "";
-		private long contentLength2 = 0L;
+		private long maxResponseSize = 0L;
 		protected internal byte[] RequestBody = null;
 		protected internal ByteBuffer3 RequestStream = null;
 		private ObjectList2 cookieJar = new ObjectList2();
 		private string rawHeaders = "";
-		private ByteBuffer3 encodedBody = new ByteBuffer3();
+		private ByteBuffer3 responseHeaderBytes = new ByteBuffer3();
 		private ByteBuffer3 outputBuffer = new ByteBuffer3();
 		private byte[] lineBuffer = new byte[2];
 		protected internal ProxyData ProxySettings = new ProxyData();
@@ -90,7 +90,7 @@ namespace CloudStorage {
 		private int cookieIndex = -1;
 		private int lastCookieIndex = -1;
 		protected internal ObjectList2 ExtraHeaders = new ObjectList2();
-		private ContentDecoder chunkReader = new ContentDecoder();
+		private ContentDecoder contentCodec = new ContentDecoder();
 		private bool isAborted = false;
 		private int timeoutSeconds = 20;
 		private int chunkSize = 16384;
@@ -124,9 +124,9 @@ namespace CloudStorage {
 
 		public void Reset()
 		{
-			requestCount = 0;
+			activeAction = 0;
 			ResponseCode = 0;
-			ResponseSize = 0;
+			bodyFraming = 0;
 			RedirectCount = 0;
 			contentLength = 0;
 			totalBytes = 0;
@@ -139,9 +139,9 @@ namespace CloudStorage {
 			closeAfterRequest = false;
 			isChunked = false;
 			proxyUrl = "";
-			host = "";
+			urlScheme = "";
 			serverHost = "";
-			referrer = "";
+			urlPath = "";
 			authOptions = null;
 			allowRedirect = false;
 			allowPersistence = true;
@@ -149,19 +149,19 @@ namespace CloudStorage {
 			isChunkedEncoding = false;
 			maxRedirects = 0;
 			redirectLocation = "";
-			referer = "";
-			acceptHeader = "";
+			authUser = "";
+			authPassword = "";
 			authorization = "";
 			cookieDomain = "";
 			acceptEncoding = "gzip, deflate";
-			accept = "";
+			userAgentHeader = "";
 			acceptLanguage = "";
 			contentType2 = "";
 			cookieHeader = "";
 			requestMethod = "";
-			Cookies = "";
+			ResponseStatusLine = "";
 			httpVersion = "1.1";
-			contentDisposition = "IPWorks HTTP Component - www.nsoftware.com";
+			firewallUserAgent = "IPWorks HTTP Component - www.nsoftware.com";
 			bodyExpected = false;
 			abortPending = false;
 			useHttps = false;
@@ -188,19 +188,19 @@ namespace CloudStorage {
 			lastRequestHost = "";
 			encoding = "";
 			cacheKey = "";
-			contentLength2 = 0;
+			maxResponseSize = 0;
 			RequestBody = null;
 			RequestStream = null;
 			cookieJar = new ObjectList2();
 			rawHeaders = "";
-			encodedBody = new ByteBuffer3();
+			responseHeaderBytes = new ByteBuffer3();
 			outputBuffer = new ByteBuffer3();
 			ProxySettings = new ProxyData();
 			cookieIndex = -1;
 			lastCookieIndex = -1;
 			ExtraHeaders = new ObjectList2();
 			// chunkReader is reset in place, not replaced.
-			chunkReader.Reset();
+			contentCodec.Reset();
 			isAborted = false;
 			timeoutSeconds = 20;
 			chunkSize = 16384;
@@ -216,7 +216,7 @@ namespace CloudStorage {
 			// The session is created only once and survives every Reset. Callers holding the old
 			// cookieJar, ExtraHeaders or ProxySettings see stale objects after a Reset, because
 			// those are replaced with new instances.
-			if (connectionPool == null) connectionPool = new Http2ClientSession(this);
+			if (http2Session == null) http2Session = new Http2ClientSession(this);
 			AsyncHelper.RunSync(this.AcceptDataAsync(false));
 			ggw = 80;
 			ResetConnection();
@@ -238,7 +238,7 @@ namespace CloudStorage {
 				connectionPool2.ClearToken();
 				connectionPool2.Dispose();
 			}
-			if (connectionPool != null) connectionPool.DetachTransport();
+			if (http2Session != null) http2Session.DetachTransport();
 			if (http3Session != null) http3Session.Detach();
 			base.Dispose(disposing);
 		}
@@ -453,9 +453,9 @@ namespace CloudStorage {
 			bool isSslProduct = StringUtil2.EqualsIgnoreCase(this.W(),"IPWorksSSL");
 			// When W() matches the checked string, only HTTPS is allowed; otherwise HTTP or HTTPS.
 			// The value in host is the URL scheme.
-			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(host, HttpScheme)) {
-				if (!StringUtil2.EqualsIgnoreCase(host, HttpsScheme)) {
-					throw new ApiException(153,"Specified URLScheme (" + host + ") is invalid.");
+			if( isSslProduct || !StringUtil2.EqualsIgnoreCase(urlScheme, HttpScheme)) {
+				if (!StringUtil2.EqualsIgnoreCase(urlScheme, HttpsScheme)) {
+					throw new ApiException(153,"Specified URLScheme (" + urlScheme + ") is invalid.");
 				}
 			}
 			string requestInfo = "Sending Request: " + method + " (HTTP " + httpVersion + ") to " + this.GetRequestUrl();
@@ -493,8 +493,8 @@ namespace CloudStorage {
 			}
 			if ((proxyList.Length == 0) && this.ProxySettings.GetAutoDetect())
 			{
-				if (!ProxyData.IsSystemBypassed(this.serverHost, port, this.host)) {
-					this.UseProxy(this.host);
+				if (!ProxyData.IsSystemBypassed(this.serverHost, port, this.urlScheme)) {
+					this.UseProxy(this.urlScheme);
 				}
 				else {
 					if (this.firewallData != null) this.firewallData.SetFirewallType(0);
@@ -503,7 +503,7 @@ namespace CloudStorage {
 			}
 			// The bypass decision comes after proxy selection and is applied to both the firewall
 			// and ProxySettings. Every later proxy step checks it.
-			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost, port, this.host);
+			bool bypassProxy = ProxyData.IsInBypassList(base.ek(),this.serverHost, port, this.urlScheme);
 			if ((this.firewallData != null))
 			{
 				this.firewallData.SetEnabled(!bypassProxy);
@@ -515,7 +515,7 @@ namespace CloudStorage {
 			// The connection goes to the proxy only when a proxy host is set, its type for this
 			// scheme is not 3, and it is not bypassed. Type 3 is handled below through the
 			// firewall. Otherwise the connection goes straight to the server host and port.
-			if (((this.ProxySettings.GetProxyServer().Length > 0) && (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.host, HttpsScheme)) != 3 && !bypassProxy)))
+			if (((this.ProxySettings.GetProxyServer().Length > 0) && (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.urlScheme, HttpsScheme)) != 3 && !bypassProxy)))
 			{
 				this.firewallData.SetFirewallType(0);
 				this.oA(this.ProxySettings.GetProxyServer());
@@ -528,15 +528,15 @@ namespace CloudStorage {
 				this.oA(this.serverHost);
 				this.ou(port);
 			}
-			if (!StringUtil2.IsNullOrEmpty(this.contentDisposition))
+			if (!StringUtil2.IsNullOrEmpty(this.firewallUserAgent))
 			{
-				this.firewallData.SetUserAgent(this.contentDisposition);
+				this.firewallData.SetUserAgent(this.firewallUserAgent);
 			}
-			if (StringUtil2.EqualsIgnoreCase(this.host, HttpScheme))
+			if (StringUtil2.EqualsIgnoreCase(this.urlScheme, HttpScheme))
 			{
 				this.JA(3);
 			}
-			else if (StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme))
+			else if (StringUtil2.EqualsIgnoreCase(this.urlScheme, this.HttpsScheme))
 			{
 				this.JA(1);
 			}
@@ -546,7 +546,7 @@ namespace CloudStorage {
 			}
 			if ((this.ProxySettings.GetProxyServer().Length > 0) && !bypassProxy)
 			{
-				switch (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.host, this.HttpsScheme)))
+				switch (this.ProxySettings.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(this.urlScheme, this.HttpsScheme)))
 				{
 					case 1:
 						this.JA(1);
@@ -563,7 +563,7 @@ namespace CloudStorage {
 							break;
 						case 1:
 							this.firewallData.SetFirewallType(8);
-							this.firewallData.SetTarget(this.GetReferrer());
+							this.firewallData.SetTarget(this.GetUrlPath());
 							break;
 						case 4:
 							this.firewallData.SetFirewallType(4);
@@ -802,7 +802,7 @@ namespace CloudStorage {
 
 		protected internal int GetResponseSize()
 		{
-			return ResponseSize;
+			return bodyFraming;
 		}
 
 		protected internal virtual string TransformResponse(string response)

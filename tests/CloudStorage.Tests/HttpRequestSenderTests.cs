@@ -90,7 +90,7 @@ namespace CloudStorage.Tests {
         var http = new HttpRequestSender(null, null);
         await http.GetAsync(server.Url("/plain"));
         Assert.Contains("200", http.GetStatusLine());
-        Assert.Contains("X-Test: yes", http.GetEncodedBody());
+        Assert.Contains("X-Test: yes", http.GetResponseHeaderText());
         Assert.Equal("hello", Encoding.UTF8.GetString(http.GetRawBody()));
         Assert.StartsWith("GET /plain HTTP/1.1", server.Requests.Take());
 
@@ -138,8 +138,8 @@ namespace CloudStorage.Tests {
         var ntlm = new HttpRequestSender(null, null);
         ntlm.SetKeepAlive(true);
         ntlm.SetAuthScheme(4);
-        ntlm.SetReferer("DOM\\user");
-        ntlm.SetAcceptHeader("password");
+        ntlm.SetAuthUser("DOM\\user");
+        ntlm.SetAuthPassword("password");
         await ntlm.GetAsync(server.Url("/ntlm"));
         Assert.Equal("in", Encoding.UTF8.GetString(ntlm.GetRawBody()));
         Assert.DoesNotContain("Authorization", server.Requests.Take());
