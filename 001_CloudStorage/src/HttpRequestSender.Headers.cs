@@ -35,7 +35,7 @@ return 0;
 if (! HasConnection() && ggs == null)
     {
 string httpMethod = "GET";
-foi = 1;
+ActiveAction = 1;
 await T(httpMethod);
 await p();
 c = await Ln(httpMethod);
@@ -49,7 +49,7 @@ ggs = new ReadBlockingStream(awr, Connection);
 // Loops until the response state is read once; foj is set to 1 after the first pass so the loop
 // cannot repeat.
 while (HasConnection() && foj == 0) {
-fpn = await I(0, ew());
+ResponseStatus = await I(0, ew());
 foj = 1;
 await AcceptDataAsync(true);
 }
@@ -78,10 +78,10 @@ isDefaultPort = fqh == 443;
 if (includeRequestLine)
     {
 header.Append(String.Concat(httpMethod, " "));
-bool bypassProxy = ProxyData.IsInBypassList(base.ek(), foy, fqh, fox);
-if (fqv.GetProxyServer().Length > 0 && fqv.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
+bool bypassProxy = ProxyData.IsInBypassList(base.ek(), ServerHost, fqh, fox);
+if (ProxyInfo.GetProxyServer().Length > 0 && ProxyInfo.GetRequestSslMode(StringUtil2.EqualsIgnoreCase(fox, el)) != 3 && !bypassProxy)
     {
-header.Append(String.Concat(fox, "://", foy));
+header.Append(String.Concat(fox, "://", ServerHost));
 if (! isDefaultPort)
     {
 header.Append(String.Concat(":", fqh.ToString()));
@@ -95,7 +95,7 @@ else
     {
 header.Append(foz);
     }
-    header.Append(String.Concat(" HTTP/", X == null || X.Length == 0 ? fpo : X, "\r\n"));
+    header.Append(String.Concat(" HTTP/", X == null || X.Length == 0 ? HttpVersion : X, "\r\n"));
     }
 // A custom header block starting with "host:" replaces the generated Host line; names under five
 // characters cannot match.
@@ -103,17 +103,17 @@ string hostPrefix = fpm.Length > 4 ? fpm.Substring(0, 5) : "";
 bool hasHostHeader = StringUtil2.EqualsIgnoreCase(hostPrefix, "host:");
 if (! hasHostHeader && ! frb)
     {
-header.Append(String.Concat("Host: ", foy));
+header.Append(String.Concat("Host: ", ServerHost));
 if (! isDefaultPort)
     {
 header.Append(String.Concat(":", fqh.ToString()));
     }
     header.Append("\r\n");
 }
-if (fpg.Length > 0)
-    header.Append(String.Concat("Authorization: ", fpg, "\r\n"));
-if (fqv.GetAuthorization().Length > 0)
-    header.Append(String.Concat("Proxy-Authorization: ", fqv.GetAuthorization(), "\r\n"));
+if (Authorization.Length > 0)
+    header.Append(String.Concat("Authorization: ", Authorization, "\r\n"));
+if (ProxyInfo.GetAuthorization().Length > 0)
+    header.Append(String.Concat("Proxy-Authorization: ", ProxyInfo.GetAuthorization(), "\r\n"));
 if (fph.Length > 0)
     header.Append(String.Concat("Accept: ", fph, "\r\n"));
 if (foq && fpi.Length > 0)
@@ -128,17 +128,17 @@ if (fpk.Length > 0)
     header.Append(String.Concat("Referer: ", fpk, "\r\n"));
 if (fpl.Length > 0)
     header.Append(String.Concat("Pragma: ", fpl, "\r\n"));
-if (fpo.Equals("1.1") || fpo.Equals("2.0"))
+if (HttpVersion.Equals("1.1") || HttpVersion.Equals("2.0"))
     {
 if (w.Length > 0)
     header.Append(String.Concat("Range: bytes=", w, "\r\n"));
-if (! foo && ! fop && fqv.GetProxyServer().Length == 0)
+if (! foo && ! fop && ProxyInfo.GetProxyServer().Length == 0)
     {
 header.Append("Connection: close\r\n");
 }
 }
 else
-    if (fpo.Equals("1.0"))
+    if (HttpVersion.Equals("1.0"))
     {
 if (foo) header.Append("Connection: Keep-Alive\r\n");
 }
@@ -163,17 +163,17 @@ header.Append("\r\n");
 Lg(header);
 bool hasBody = (postData != null && postData.Length > 0) || uploadStream != null || (base.k != null && base.k.Length > 0);
 // Methods 2 and 5 always get body headers, even with no body, so servers see a length.
-if (hasBody || foi == 2 || foi == 5)
+if (hasBody || ActiveAction == 2 || ActiveAction == 5)
     {
-if (foi != 1 && foi != 3 && foi != 6)
+if (ActiveAction != 1 && ActiveAction != 3 && ActiveAction != 6)
     {
 if (HasRequestBody())
     {
 if (fql.Length > 0)
     header.Append(String.Concat("Content-Type: ", fql, "\r\n"));
-if (! fos)
+if (! ChunkedTransfer)
     {
-if (!fra.J())
+if (!ContentCodec.J())
     {
 header.Append(String.Concat("Content-Length: ", (postData.Length + GetUploadLength()).ToString(), "\r\n"));
 }
@@ -221,11 +221,11 @@ headers.Add(foz);
 headers.Add(":authority");
 if (fqh == 80)
     {
-headers.Add(foy);
+headers.Add(ServerHost);
 }
 else
     {
-headers.Add(String.Concat(foy, ":", fqh.ToString()));
+headers.Add(String.Concat(ServerHost, ":", fqh.ToString()));
 }
 c = await Ln(httpMethod);
 // HTTP/2 takes its headers from the HTTP/1 text built without the request line, so both forms stay

@@ -59,25 +59,25 @@ namespace CloudStorage {
 		private string authorizationString = "";
 
 		// Second names of the readable half's fields.
-		private int foi { get { return activeAction; } set { activeAction = value; } }
-		private int fok { get { return bodyFraming; } set { bodyFraming = value; } }
-		private long fom { get { return contentLength; } set { contentLength = value; } }
+		private int ActiveAction { get { return activeAction; } set { activeAction = value; } }
+		private int BodyFraming { get { return bodyFraming; } set { bodyFraming = value; } }
+		private long BodyBytesLeft { get { return contentLength; } set { contentLength = value; } }
 		private long fon { get { return totalBytes; } set { totalBytes = value; } }
 		private long Q { get { return byteCounter; } set { byteCounter = value; } }
 		private bool foo { get { return keepAlive; } set { keepAlive = value; } }
 		private bool fop { get { return uploadStreaming; } }
 		private bool foq { get { return allowCompression; } set { allowCompression = value; } }
-		private bool fos { get { return isChunked; } set { isChunked = value; } }
+		private bool ChunkedTransfer { get { return isChunked; } set { isChunked = value; } }
 		private bool fot { get { return encodeHostName; } set { encodeHostName = value; } }
-		private bool fou { get { return trackProgress; } set { trackProgress = value; } }
+		private bool TrackProgress { get { return trackProgress; } set { trackProgress = value; } }
 		private bool fpc { get { return isSending; } set { isSending = value; } }
 		private bool fpd { get { return isChunkedEncoding; } set { isChunkedEncoding = value; } }
-		private string fpe { get { return redirectLocation; } set { redirectLocation = value; } }
-		private string fpf { get { return authUser; } set { authUser = value; } }
-		private string fpg { get { return authorization; } set { authorization = value; } }
+		private string RedirectLocation { get { return redirectLocation; } set { redirectLocation = value; } }
+		private string AuthUser { get { return authUser; } set { authUser = value; } }
+		private string Authorization { get { return authorization; } set { authorization = value; } }
 		private string fpi { get { return acceptEncoding; } set { acceptEncoding = value ?? ""; } }
-		private string fpn { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
-		private string fpo { get { return httpVersion; } }
+		private string ResponseStatus { get { return ResponseStatusLine; } set { ResponseStatusLine = value; } }
+		private string HttpVersion { get { return httpVersion; } }
 		private string fpp { get { return userAgentHeader; } }
 		private bool fps { get { return isResuming; } set { isResuming = value; } }
 		private string fpu { get { return boundary; } set { boundary = value; } }
@@ -96,15 +96,15 @@ namespace CloudStorage {
 		private string fql { get { return contentType2; } }
 		private string fqn { get { return requestMethod; } }
 		private string fqo { get { return cacheKey; } set { cacheKey = value; } }
-		private long fqp { get { return maxResponseSize; } set { maxResponseSize = value < 0 ? 0 : value; } }
+		private long MaxResponseSize { get { return maxResponseSize; } set { maxResponseSize = value < 0 ? 0 : value; } }
 		private ObjectList2 fqr { get { return cookieJar; } }
 		private ByteBuffer3 fqs { get { return responseHeaderBytes; } }
 		private ByteBuffer3 fqt { get { return outputBuffer; } }
-		private ProxyData fqv { get { return ProxySettings; } }
+		private ProxyData ProxyInfo { get { return ProxySettings; } }
 		private int fqx { get { return cookieIndex; } set { cookieIndex = value; } }
 		private int fqy { get { return lastCookieIndex; } set { lastCookieIndex = value; } }
 		private ObjectList2 fqz { get { return ExtraHeaders; } }
-		private ContentDecoder fra { get { return contentCodec; } }
+		private ContentDecoder ContentCodec { get { return contentCodec; } }
 		private int frd { get { return chunkSize; } set { chunkSize = value; } }
 		private bool frf { get { return allowSameUrl; } set { allowSameUrl = value; } }
 		private bool frh { get { return isHeadRequest; } set { isHeadRequest = value; } }
@@ -112,7 +112,7 @@ namespace CloudStorage {
 		private int LogLevel { get { return httpLogLevel; } }
 		private string fow { get { return proxyUrl; } }
 		private string fox { get { return urlScheme; } }
-		private string foy { get { return serverHost; } }
+		private string ServerHost { get { return serverHost; } }
 		private string foz { get { return urlPath; } }
 		private string el { get { return HttpsScheme; } }
 		private string eM { get { return cookieHeader; } set { cookieHeader = value ?? ""; } }

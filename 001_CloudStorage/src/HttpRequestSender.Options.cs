@@ -34,7 +34,7 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fos.ToString();
+					 return this.ChunkedTransfer.ToString();
 				}
 				this.iL(v.GetBool());
 				return "";
@@ -88,9 +88,9 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqp.ToString();
+					 return this.MaxResponseSize.ToString();
 				}
-				this.fqp = v.GetLong();
+				this.MaxResponseSize = v.GetLong();
 				return "";
 			}
 			else if (v.Matches("TransferredData") && v.IsQuery())
@@ -152,72 +152,72 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetAuthScheme().ToString();
+					 return this.ProxyInfo.GetAuthScheme().ToString();
 				}
-				this.fqv.SetAuthScheme(v.GetInt());
+				this.ProxyInfo.SetAuthScheme(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyAuthorization"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetAuthorization();
+					 return this.ProxyInfo.GetAuthorization();
 				}
-				this.fqv.SetAuthorization(v.GetValue());
+				this.ProxyInfo.SetAuthorization(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPassword"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetProxyPassword();
+					 return this.ProxyInfo.GetProxyPassword();
 				}
-				this.fqv.SetPassword(v.GetValue());
+				this.ProxyInfo.SetPassword(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyUser"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetProxyUser();
+					 return this.ProxyInfo.GetProxyUser();
 				}
-				this.fqv.SetUser(v.GetValue());
+				this.ProxyInfo.SetUser(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyServer"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetProxyServer();
+					 return this.ProxyInfo.GetProxyServer();
 				}
-				this.fqv.SetServer(v.GetValue());
+				this.ProxyInfo.SetServer(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("ProxyPort"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetProxyPort().ToString();
+					 return this.ProxyInfo.GetProxyPort().ToString();
 				}
-				this.fqv.SetPort(v.GetInt());
+				this.ProxyInfo.SetPort(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxySSL"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetSslMode().ToString();
+					 return this.ProxyInfo.GetSslMode().ToString();
 				}
-				this.fqv.SetSslMode(v.GetInt());
+				this.ProxyInfo.SetSslMode(v.GetInt());
 				return "";
 			}
 			else if (v.Matches("ProxyKerberosSPN"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fqv.GetServicePrincipal();
+					 return this.ProxyInfo.GetServicePrincipal();
 				}
-				this.fqv.SetServicePrincipal(v.GetValue());
+				this.ProxyInfo.SetServicePrincipal(v.GetValue());
 				return "";
 			}
 			else if (v.Matches("IfModifiedSince"))
@@ -672,27 +672,27 @@ namespace CloudStorage
 			{
 				if (v.IsQuery())
 				{
-					 return this.fou.ToString();
+					 return this.TrackProgress.ToString();
 				}
-				this.fou = v.GetBool();
+				this.TrackProgress = v.GetBool();
 				return "";
 			}
 			else if (v.Matches("UsePlatformDeflate"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fra.e().ToString();
+					 return this.ContentCodec.e().ToString();
 				}
-				this.fra.C(v.GetBool());
+				this.ContentCodec.C(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("CompressHTTPRequest"))
 			{
 				if (v.IsQuery())
 				{
-					 return this.fra.J().ToString();
+					 return this.ContentCodec.J().ToString();
 				}
-				this.fra.U(v.GetBool());
+				this.ContentCodec.U(v.GetBool());
 				return "";
 			}
 			else if (v.Matches("CalculateAuthorization"))
@@ -777,7 +777,7 @@ namespace CloudStorage
 			{
 				// The SSLNegotiated* names go to Http3Session only when fpo is exactly "3.0". In every
 				// other case, including those names under other versions, they go to qL.
-				if (!this.fpo.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
+				if (!this.HttpVersion.Equals("3.0") || (!v.Matches("SSLNegotiatedVersion") && !v.Matches("SSLNegotiatedCipher") && !v.Matches("SSLNegotiatedCipherEncAlg") && !v.Matches("SSLNegotiatedCipherSuite") && !v.Matches("SSLNegotiatedKeySize") && !v.Matches("SSLNegotiatedKeyExchange") && !v.Matches("SSLNegotiatedKeyExchangeSize")))
 				{
 					return await this.qL(v);
 				}

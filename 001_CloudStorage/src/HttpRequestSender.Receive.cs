@@ -22,17 +22,17 @@ namespace CloudStorage
       }
       else if (Phase == 1)
       {
-        WriteVerbose("Response: " + fpn, "Info");
-        int StatusCode = int.Parse(LM(fpn).Trim());
+        WriteVerbose("Response: " + ResponseStatus, "Info");
+        int StatusCode = int.Parse(LM(ResponseStatus).Trim());
         // fpr is set for 401 or 407 unless fov is set. While it is set, progress events are not
         // raised for body bytes.
         fpr = ((StatusCode == 401) || (StatusCode == 407)) && !fov;
-        if ((fok == 1 && fom == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
+        if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((StatusCode == 204 || StatusCode == 304)) || StatusCode == 101)
         {
-          if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+          if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
           foj = 3;
         }
-        if (fpe.Length == 0)
+        if (RedirectLocation.Length == 0)
         {
           bool HasBody = ((FormUploader)this).n();
           // Phase 1 keeps the body for 200 and 206, or for any status when w is non-empty.
@@ -67,20 +67,20 @@ namespace CloudStorage
       else if (Phase == 2)
       {
         byte[] BodyBuffer = (byte[])Input;
-        if (fpe.Length == 0)
+        if (RedirectLocation.Length == 0)
         {
           int BodyLength = BodyBuffer.Length;
           int BytesRead = BodyBuffer.Length;
-          if (fra.M() != null)
+          if (ContentCodec.M() != null)
           {
-            fra.g(BodyBuffer, 0, BodyBuffer.Length);
-            BodyBuffer = fra.a();
-            BytesRead = fra.l();
+            ContentCodec.g(BodyBuffer, 0, BodyBuffer.Length);
+            BodyBuffer = ContentCodec.a();
+            BytesRead = ContentCodec.l();
             // When dataInBuffer is off and the decoded count differs from the buffer length, fra.I() is used
             // instead of fra.a().
             if (!dataInBuffer && BodyBuffer.Length != BytesRead)
             {
-              BodyBuffer = fra.I();
+              BodyBuffer = ContentCodec.I();
             }
           }
           if (LogLevel >= 3)
@@ -90,16 +90,16 @@ namespace CloudStorage
           fon = fon + BodyLength;
           // Q adds the decoded count when fra.M() is set and produced bytes. Otherwise it adds the
           // raw length. fon always adds the raw length.
-          Q = Q + (!(fra.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
+          Q = Q + (!(ContentCodec.M() == null || BytesRead <= 0) ? BytesRead : BodyLength);
           if (fol == 1)
           {
             int WriteLength = BytesRead;
-            if (fqp > 0)
+            if (MaxResponseSize > 0)
             {
               // The output is capped at fqp bytes in total. For example, with fqp 1000, 900
               // already written and 300 read, only 100 are written. Once the cap is reached, the
               // result is zero or negative and nothing is written.
-              WriteLength = Math.Min(WriteLength, (int)(fqp - fqt.GetCount()));
+              WriteLength = Math.Min(WriteLength, (int)(MaxResponseSize - fqt.GetCount()));
             }
             if (WriteLength > 0)
             {
@@ -142,7 +142,7 @@ namespace CloudStorage
       {
         foj = 4;
         WriteVerbose("Response Received", "Info");
-        WriteInfo("Response:" + fpn + ", " + GetResponseBytes().Length + " Bytes Transferred");
+        WriteInfo("Response:" + ResponseStatus + ", " + GetResponseBytes().Length + " Bytes Transferred");
         FireEndTransfer(1);
       }
     }
@@ -154,7 +154,7 @@ namespace CloudStorage
 
       // When both fpo and X are "2.0", Http2Session handles the data entirely and none of the states below
       // are used.
-      if (fpo.Equals("2.0") && X.Equals("2.0"))
+      if (HttpVersion.Equals("2.0") && X.Equals("2.0"))
       {
         await Http2Session.H(Buffer, BytesRead, DisposeStream);
         return;
@@ -182,9 +182,9 @@ namespace CloudStorage
             {
               // An empty status, or a 1xx status other than 101, is an interim response. The
               // states are reset so the next status line is read from scratch.
-              if (fpn.Length == 0 || (LM(fpn).StartsWith("1", StringComparison.Ordinal) && !LM(fpn).StartsWith("101", StringComparison.Ordinal)))
+              if (ResponseStatus.Length == 0 || (LM(ResponseStatus).StartsWith("1", StringComparison.Ordinal) && !LM(ResponseStatus).StartsWith("101", StringComparison.Ordinal)))
               {
-                fok = 0;
+                BodyFraming = 0;
                 foj = 0;
                 await AcceptDataAsync(false);
                 return;
@@ -194,20 +194,20 @@ namespace CloudStorage
             {
               N(FirstError);
             }
-            int Index = int.Parse(LM(fpn).Trim());
+            int Index = int.Parse(LM(ResponseStatus).Trim());
             fpr = ((Index == 401) || (Index == 407)) && !fov;
             // No body is read for 204, 304 or 101, or when fok is 1 and fom is 0. foj 3 skips the
             // body phase.
-            if ((fok == 1 && fom == 0) || ((Index == 204 || Index == 304)) || Index == 101)
+            if ((BodyFraming == 1 && BodyBytesLeft == 0) || ((Index == 204 || Index == 304)) || Index == 101)
             {
-              if (fok == 1 && fom == 0 && fou) { FireStartTransfer(1); }
+              if (BodyFraming == 1 && BodyBytesLeft == 0 && TrackProgress) { FireStartTransfer(1); }
               foj = 3;
               await v(true, 0);
             }
             else
             {
               foj = 2;
-              if (fpe.Length == 0)
+              if (RedirectLocation.Length == 0)
               {
                 bool Flag = ((FormUploader)this).n();
                 // The body is dropped only when the status is not 200, 201 or 206 and w is empty.
@@ -238,13 +238,13 @@ namespace CloudStorage
                 }
                 FireStartTransfer(1);
               }
-              if (fok != 2)
+              if (BodyFraming != 2)
               {
                 // A read never asks for more than GetMaxDeliverySize() bytes. When fok is 1 and fom is below GetMaxDeliverySize(),
                 // exactly fom bytes are requested so the read stops at the end of the body.
-                if ((fok == 1) && (fom < GetMaxDeliverySize()))
+                if ((BodyFraming == 1) && (BodyBytesLeft < GetMaxDeliverySize()))
                 {
-                  await v(false, fom);
+                  await v(false, BodyBytesLeft);
                 }
                 else
                 {
@@ -256,7 +256,7 @@ namespace CloudStorage
           }
         case 2:
           {
-            if (fok == 2 && DisposeStream)
+            if (BodyFraming == 2 && DisposeStream)
             {
               if (BytesRead > 0)
               {
@@ -275,17 +275,17 @@ namespace CloudStorage
                   {
                     ChunkLine = StringUtil2.Substring(ChunkLine, 0, Retries);
                   }
-                  fom = S(ChunkLine, 16);
+                  BodyBytesLeft = S(ChunkLine, 16);
                   // A zero size switches to state 4. There, each non-empty line is handled as a
                   // trailer header, and an empty line sets foj to 3.
-                  if (fom == 0)
+                  if (BodyBytesLeft == 0)
                   {
-                    fok = 4;
+                    BodyFraming = 4;
                   }
                   else
                   {
-                    fok = 3;
-                    await v(false, fom);
+                    BodyFraming = 3;
+                    await v(false, BodyBytesLeft);
                   }
                   ChunkLine = null;
                 }
@@ -311,7 +311,7 @@ namespace CloudStorage
                 ChunkSizeError = null;
               }
             }
-            else if (fok == 4)
+            else if (BodyFraming == 4)
             {
               if (BytesRead > 0)
               {
@@ -320,7 +320,7 @@ namespace CloudStorage
                 string HeaderKey = HeaderParser.q(HeaderLine);
                 string HeaderText = HeaderParser.I(HeaderLine);
                 WriteDebug("Header: " + HeaderLine, "ResponseHeaders");
-                if (fpe.Length == 0)
+                if (RedirectLocation.Length == 0)
                 {
                   pC(HeaderKey, HeaderText);
                 }
@@ -334,15 +334,15 @@ namespace CloudStorage
                 foj = 3;
               }
             }
-            else if (fok == 5)
+            else if (BodyFraming == 5)
             {
               // fom counts how many of the two bytes after a chunk's data are still due. After the
               // subtraction, a single byte goes to index 1 - fom: with 2 due it lands at 0 (fom is
               // now 1), and the next single byte lands at 1 (fom is now 0).
-              fom = fom - (int)Math.Min(BytesRead, fom);
+              BodyBytesLeft = BodyBytesLeft - (int)Math.Min(BytesRead, BodyBytesLeft);
               if (BytesRead == 1)
               {
-                fqu[(1 - ((int)fom))] = Buffer[0];
+                fqu[(1 - ((int)BodyBytesLeft))] = Buffer[0];
               }
               if (BytesRead > 1)
               {
@@ -353,26 +353,26 @@ namespace CloudStorage
             }
             else
             {
-              if (fpe.Length == 0)
+              if (RedirectLocation.Length == 0)
               {
                 int ChunkBytes = BytesRead;
-                if (fok == 3 || fok == 1)
+                if (BodyFraming == 3 || BodyFraming == 1)
                 {
                   // In states 1 and 3, the byte count is clamped to the remaining fom so fom never
                   // goes below zero.
-                  ChunkBytes = (int)Math.Min(ChunkBytes, fom);
-                  fom = fom - ChunkBytes;
+                  ChunkBytes = (int)Math.Min(ChunkBytes, BodyBytesLeft);
+                  BodyBytesLeft = BodyBytesLeft - ChunkBytes;
                 }
                 int FinalSize = ChunkBytes;
-                if (fra.M() != null)
+                if (ContentCodec.M() != null)
                 {
-                  if (fra.g(Buffer, 0, BytesRead))
+                  if (ContentCodec.g(Buffer, 0, BytesRead))
                   {
-                    Buffer = fra.a();
-                    BytesRead = fra.l();
+                    Buffer = ContentCodec.a();
+                    BytesRead = ContentCodec.l();
                     if (!dataInBuffer && Buffer.Length != BytesRead)
                     {
-                      Buffer = fra.I();
+                      Buffer = ContentCodec.I();
                     }
                   }
                   else
@@ -394,10 +394,10 @@ namespace CloudStorage
                 if (fol == 1)
                 {
                   ChunkBytes = BytesRead;
-                  if (fqp > 0)
+                  if (MaxResponseSize > 0)
                   {
                     // Same cap as in phase 2: with fqp set, the total in fqt never exceeds fqp.
-                    ChunkBytes = Math.Min(ChunkBytes, (int)(fqp - fqt.GetCount()));
+                    ChunkBytes = Math.Min(ChunkBytes, (int)(MaxResponseSize - fqt.GetCount()));
                   }
                   if (ChunkBytes > 0)
                   {
@@ -433,9 +433,9 @@ namespace CloudStorage
               {
                 // When fpe is non-empty, fom still has to shrink in states 1 and 3 so the chunk
                 // and body boundaries stay correct.
-                if (fok == 3 || fok == 1)
+                if (BodyFraming == 3 || BodyFraming == 1)
                 {
-                  fom = fom - (int)(Math.Min(BytesRead, fom));
+                  BodyBytesLeft = BodyBytesLeft - (int)(Math.Min(BytesRead, BodyBytesLeft));
                 }
                 fon = fon + BytesRead;
                 Q = Q + BytesRead;
@@ -453,20 +453,20 @@ namespace CloudStorage
 
     public async global::System.Threading.Tasks.Task RequestNextChunk()
     {
-      switch (fok)
+      switch (BodyFraming)
       {
         case 1:
           {
             // In state 1 a fom of zero means the whole body has been read, so the end is signalled
             // with v(true, 0).
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
               foj = 3;
               await v(true, 0);
             }
-            else if (fom < GetMaxDeliverySize())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }
@@ -474,22 +474,22 @@ namespace CloudStorage
           {
             // Once a chunk's data is used up, the state moves to 5 and exactly two more bytes are
             // requested. Case 5 then checks them against CharsetHolder.awe.
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
-              fok = 5;
-              fom = 2;
+              BodyFraming = 5;
+              BodyBytesLeft = 2;
               fqu = new byte[2];
               await v(false, 2);
             }
-            else if (fom < GetMaxDeliverySize())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }
         case 5:
           {
-            if (fom == 0)
+            if (BodyBytesLeft == 0)
             {
               // A mismatch raises an error but does not stop parsing. The state still returns to 2
               // so the next chunk-size line is read.
@@ -500,12 +500,12 @@ namespace CloudStorage
                 SetPendingError(ChunkError);
                 ChunkError = null;
               }
-              fok = 2;
+              BodyFraming = 2;
               await v(true, 0);
             }
-            else if (fom < GetMaxDeliverySize())
+            else if (BodyBytesLeft < GetMaxDeliverySize())
             {
-              await v(false, fom);
+              await v(false, BodyBytesLeft);
             }
             break;
           }

@@ -24,7 +24,7 @@ namespace CloudStorage
 		/// </summary>
 		internal async Task<IAuthMethod> CompressPostDataAsync()
 		{
-			if (fra.S() == null)
+			if (ContentCodec.S() == null)
 			{
 				try
 				{
@@ -37,7 +37,7 @@ namespace CloudStorage
 					}
 					try
 					{
-						await fra.C(postData, body);
+						await ContentCodec.C(postData, body);
 					}
 					finally
 					{
@@ -59,7 +59,7 @@ namespace CloudStorage
 					return null;
 				}
 			}
-			return fra.S();
+			return ContentCodec.S();
 		}
 
 		/// <summary>
@@ -85,7 +85,7 @@ namespace CloudStorage
 		/// </summary>
 		internal async Task<bool> CheckRedirectAsync(int redirectCount)
 		{
-			if (fpe.Length != 0)
+			if (RedirectLocation.Length != 0)
 			{
 				bool isRedirect;
 				switch (maxRedirects)
@@ -95,12 +95,12 @@ namespace CloudStorage
 						break;
 					case 2:
 						string[] originalHosts = new string[] { fox };
-						string[] currentHosts = new string[] { foy };
+						string[] currentHosts = new string[] { ServerHost };
 						int[] ports = new int[] { fqh };
 						string[] paths = new string[] { foz };
-						string[] schemes = new string[] { fpf };
+						string[] schemes = new string[] { AuthUser };
 						string[] queries = new string[] { authPassword };
-						K(fpe, originalHosts, currentHosts, paths, schemes, queries, ports, true);
+						K(RedirectLocation, originalHosts, currentHosts, paths, schemes, queries, ports, true);
 						isRedirect = StringUtil2.EqualsIgnoreCase(fox, originalHosts[0]);
 						break;
 					default:
@@ -114,11 +114,11 @@ namespace CloudStorage
 					if (redirectCount > 0)
 					{
 						bool[] flags = new bool[] { true };
-						t(fpe, flags);
+						t(RedirectLocation, flags);
 						if (flags[0])
 						{
 							SetPendingError(null);
-							g(fpe, true);
+							g(RedirectLocation, true);
 							await HandleNextEventAsync();
 						}
 						return flags[0];
@@ -133,14 +133,14 @@ namespace CloudStorage
 				string responseCode = "";
 				try
 				{
-					responseCode = LM(fpn);
+					responseCode = LM(ResponseStatus);
 				}
 				catch (Exception)
 				{
 				}
 				// With no location, a 3xx status other than 304 or 305 on GET, POST or HEAD is
 				// reported as error 151.
-				if (maxRedirects != 0 && (foi == 1 || foi == 3 || foi == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
+				if (maxRedirects != 0 && (ActiveAction == 1 || ActiveAction == 3 || ActiveAction == 2) && (responseCode.StartsWith("3", StringComparison.Ordinal) && !responseCode.Equals("304")) && !responseCode.Equals("305"))
 				{
 					SetPendingError(null);
 					SetPendingError(new ApiException(151, "HTTP protocol error. Expected header 'redirectlocation' was not found."));
@@ -177,13 +177,13 @@ namespace CloudStorage
 				return;
 			}
 			// A nonzero foi means another request is still running, so this one is rejected.
-			if (foi != 0)
+			if (ActiveAction != 0)
 			{
 				throw new ApiException(143, "Busy performing other action.");
 			}
 			WriteVerbose("URL: " + ew(), "Info");
 			WriteDebug("UseFIPSComplaintAPI: " + CharsetHolder.awi.ToString(), "Info");
-			foi = method;
+			ActiveAction = method;
 			int retries = frc;
 			bool keepAlive = false;
 			try
@@ -195,33 +195,33 @@ namespace CloudStorage
 					// previous response's headers, location or body.
 					G();
 					fqz.Clear();
-					fra.v();
-					fpn = "";
-					fpe = "";
+					ContentCodec.v();
+					ResponseStatus = "";
+					RedirectLocation = "";
 					ev = "";
 					foj = 0;
 					fqs.Reset();
 					to();
 					try
 					{
-						if (foi != 4)
+						if (ActiveAction != 4)
 						{
 							await BuildAuthorizationAsync(true);
 							UsesTls();
 						}
-						if (foi != 4 && fpu.Length > 0 && fpg.Length == 0)
+						if (ActiveAction != 4 && fpu.Length > 0 && Authorization.Length == 0)
 						{
 							string errorMessage = "Server requires authentication but valid authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, errorMessage));
 						}
-						else if (foi != 4 && fpv.Length > 0 && fqv.authorizationValue.Length == 0)
+						else if (ActiveAction != 4 && fpv.Length > 0 && ProxyInfo.authorizationValue.Length == 0)
 						{
 							string proxyErrorMessage = "Server requires proxy authentication but valid proxy authorization credentials could not be found.";
 							SetPendingError(new ApiException(160, proxyErrorMessage));
 						}
 						else
 						{
-							switch (foi)
+							switch (ActiveAction)
 							{
 								case 1:
 									await e("GET", false);
@@ -250,10 +250,10 @@ namespace CloudStorage
 					}
 					// When the status is listed in frm and fri is set with ef() at 5, the next
 					// pass uses NTLM and a Negotiate header is dropped.
-					if (frm.Length > 0 && frm.Contains(LM(fpn)) && fri && ef() == 5)
+					if (frm.Length > 0 && frm.Contains(LM(ResponseStatus)) && fri && ef() == 5)
 					{
-						if (fpg.ToLower(CultureInfo.InvariantCulture).StartsWith("negotiate", StringComparison.Ordinal))
-							fpg = "";
+						if (Authorization.ToLower(CultureInfo.InvariantCulture).StartsWith("negotiate", StringComparison.Ordinal))
+							Authorization = "";
 						fpu = "NTLM";
 					}
 					// connectionClose ends up true only when foo is set and the response has no
@@ -322,12 +322,12 @@ namespace CloudStorage
 				{
 					await ((ChatSession)this).eh();
 				}
-				foi = 0;
+				ActiveAction = 0;
 				((IConnectionSettings)this).S();
-				fpe = "";
+				RedirectLocation = "";
 				fpu = "";
 				fpv = "";
-				fra.v();
+				ContentCodec.v();
 				g();
 			}
 			this.v();
@@ -350,43 +350,43 @@ namespace CloudStorage
 			switch (scheme)
 			{
 				case 0:
-					fpg = "";
-					if (fpf.Length != 0 || authPassword.Length != 0)
+					Authorization = "";
+					if (AuthUser.Length != 0 || authPassword.Length != 0)
 					{
 						if (trace) WriteVerbose("AuthScheme: Basic", "Info");
-						fpg = "Basic " + StringUtil2.EncodeAs(1, fpf + ":" + authPassword);
+						Authorization = "Basic " + StringUtil2.EncodeAs(1, AuthUser + ":" + authPassword);
 					}
 					break;
 				case 1:
-					fpg = "";
+					Authorization = "";
 					// Digest needs a user name or password, plus either a server challenge (fpu)
 					// or fqc.
-					if ((fpf.Length != 0 || authPassword.Length != 0) && (fpu.Length > 0 || fqc))
+					if ((AuthUser.Length != 0 || authPassword.Length != 0) && (fpu.Length > 0 || fqc))
 					{
 						if (trace) WriteVerbose("AuthScheme: Digest", "Info");
-						fqd.K(fpf, authPassword);
+						fqd.K(AuthUser, authPassword);
 						fqd.g(fqo, eh(), eS());
-						fpg = fqd.C();
+						Authorization = fqd.C();
 					}
 					break;
 				case 4:
-					fpg = "";
+					Authorization = "";
 					// NTLM runs only on a server challenge, or when fpy is set and fpx is empty.
 					if ((fpy && fpx.Length == 0) || fpu.Length > 0)
 					{
 						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
-						fpg = fpw + " " + D(fpw, fpf, authPassword, foy, fpx);
+						Authorization = fpw + " " + D(fpw, AuthUser, authPassword, ServerHost, fpx);
 						if (trace) WriteVerbose(this.S(), "Info");
 					}
 					break;
 				case 5:
-					fpg = "";
+					Authorization = "";
 					if (fpy || fpu.Length > 0)
 					{
 						if (trace) WriteVerbose("AuthScheme: Negotiate", "Info");
 						string spn = ((ChatSession)this).eG();
 						// Falls back to "HTTP/" plus foy when eG gives no SPN.
-						if (spn == null || spn.Length == 0) spn = "HTTP/" + foy;
+						if (spn == null || spn.Length == 0) spn = "HTTP/" + ServerHost;
 						if (frk || !StringUtil2.IsNullOrEmpty(frl.GetKeytabFile()))
 						{
 							// The password (acceptHeader) is passed to frl only when frl has neither an S value nor
@@ -396,34 +396,34 @@ namespace CloudStorage
 								frl.SetPassword(authPassword);
 							}
 							frl.SetServicePrincipal(spn);
-							frl.SetUser(fpf);
+							frl.SetUser(AuthUser);
 							if (!StringUtil2.IsNullOrEmpty(bjj))
 							{
 								frl.SetKdcHost(bjj);
 							}
 							else
 							{
-								frl.SetKdcHost(foy);
+								frl.SetKdcHost(ServerHost);
 							}
 							frl.SetMutualAuth(true);
 							await frl.RequestTicketAsync();
-							fpg = StringUtil2.GetString(frl.GetToken());
+							Authorization = StringUtil2.GetString(frl.GetToken());
 						}
 						else
 						{
-							fpg = D("Negotiate", fpf, authPassword, spn, fpx);
+							Authorization = D("Negotiate", AuthUser, authPassword, spn, fpx);
 							if (trace) WriteVerbose(this.S(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.
-						frg = TokenEncoder.IsKerberos(fpg);
-						fpg = "Negotiate " + fpg;
+						frg = TokenEncoder.IsKerberos(Authorization);
+						Authorization = "Negotiate " + Authorization;
 					}
 					break;
 			}
 			if (trace)
 			{
-				string header = dL(fpg);
+				string header = dL(Authorization);
 				WriteVerbose("Authorization: " + header, "Info");
 			}
 		}

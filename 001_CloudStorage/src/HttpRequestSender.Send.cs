@@ -21,7 +21,7 @@ namespace CloudStorage
 			}
 			else
 			{
-				WriteInfo("Already Connected. Sending Request: " + url + " (HTTP " + fpo + ") to " + ew());
+				WriteInfo("Already Connected. Sending Request: " + url + " (HTTP " + HttpVersion + ") to " + ew());
 			}
 
 			if (fqn.Length > 0)
@@ -70,7 +70,7 @@ namespace CloudStorage
 				}
 
 				// A chunked upload from uploadStream counts as uploading even when no size is known.
-				uploading = uploadSize > 0L || (fos && uploadStream != null);
+				uploading = uploadSize > 0L || (ChunkedTransfer && uploadStream != null);
 				// The last argument marks the header frame as ending the request only when no body
 				// follows.
 				await Http3Session.I(requestId, headers, !uploading);
@@ -79,7 +79,7 @@ namespace CloudStorage
 					WriteVerbose("Upload Size: " + uploadSize, "Info");
 					transferCounters[0].total = uploadSize;
 					ggu = 0L;
-					if (fpe.Length == 0 || fou) FireStartTransfer(0);
+					if (RedirectLocation.Length == 0 || TrackProgress) FireStartTransfer(0);
 					if (postData.Length > 0)
 					{
 						WriteVerbose("Preparing PostData", "Info");
@@ -108,7 +108,7 @@ namespace CloudStorage
 						}
 					}
 				}
-				else { if (fou) FireStartTransfer(0); }
+				else { if (TrackProgress) FireStartTransfer(0); }
 
 				WriteVerbose("Request Sent", "Info");
 				await AcceptDataAsync(true);
@@ -139,7 +139,7 @@ namespace CloudStorage
 			{
 				// Runs even if cleanup throws, so a started transfer always gets its end event
 				// under the same condition that started it.
-				if ((uploading && fpe.Length == 0) || fou) FireEndTransfer(0);
+				if ((uploading && RedirectLocation.Length == 0) || TrackProgress) FireEndTransfer(0);
 			}
 		}
 
@@ -150,11 +150,11 @@ namespace CloudStorage
 				int count = 0;
 				// Chunk size comes from frd only in chunked mode with a positive frd. Otherwise it
 				// is 8192 bytes.
-				byte[] buffer = ((!fos || frd <= 0) ? new byte[8192] : new byte[frd]);
+				byte[] buffer = ((!ChunkedTransfer || frd <= 0) ? new byte[8192] : new byte[frd]);
 				WriteVerbose("Sending Body", "Info");
 				while ((count = await stream.ReadBytesAsync(buffer, 0, buffer.Length)) > 0)
 				{
-					if (fos)
+					if (ChunkedTransfer)
 					{
 						if (LogLevel >= 3)
 						{
@@ -171,7 +171,7 @@ namespace CloudStorage
 					}
 
 					await this.J(buffer, 0, count, 2);
-					if (fos)
+					if (ChunkedTransfer)
 					{
 						if (LogLevel >= 3)
 						{
@@ -252,13 +252,13 @@ namespace CloudStorage
 				while (HasConnection() && foj == 0)
 				{
 					WriteVerbose("Response Received", "Info");
-					fpn = await I(0, ew());
+					ResponseStatus = await I(0, ew());
 					try
 					{
-						string statusCode = LM(fpn);
-						string reason = LO(fpn);
+						string statusCode = LM(ResponseStatus);
+						string reason = LO(ResponseStatus);
 						R(tQ(), int.Parse(statusCode.Trim()), reason);
-						WriteVerbose("Status Line: " + fpn, "Info");
+						WriteVerbose("Status Line: " + ResponseStatus, "Info");
 					}
 					catch (Exception)
 					{
@@ -267,7 +267,7 @@ namespace CloudStorage
 						foj = 2;
 						fol = 1;
 						JB(false);
-						await V(StringUtil2.ToCharsetBytes(fpn + "\r\n", ew()), false);
+						await V(StringUtil2.ToCharsetBytes(ResponseStatus + "\r\n", ew()), false);
 						oE(CharsetHolder.awa);
 						await AcceptDataAsync(true);
 						while (HasConnection() && foj == 2)
@@ -278,7 +278,7 @@ namespace CloudStorage
 						throw new ApiException(163, "Http protocol error. Cannot parse response code in \"" + ((ChatSession)this).h + "\".");
 					}
 
-					fpn = ((ChatSession)this).h;
+					ResponseStatus = ((ChatSession)this).h;
 					fqs.Reset();
 					fqz.Clear();
 					foj = 1;
@@ -295,30 +295,30 @@ namespace CloudStorage
 				}
 
 				// Waits until foj is 3, or until foi is 3 and foj is 2.
-				while (HasConnection() && !(foj == 3 || (foi == 3 && foj == 2)))
+				while (HasConnection() && !(foj == 3 || (ActiveAction == 3 && foj == 2)))
 				{
 					await HandleNextEventAsync();
 				}
 
-				if (foj != 3 && (foi != 3 || foj != 2))
+				if (foj != 3 && (ActiveAction != 3 || foj != 2))
 				{
 					// A closed connection with chunk state 2 or 3, or with bytes still expected
 					// (fom > 0) in mode 1, means the body was cut short.
-					if (fok == 3 || fok == 2)
+					if (BodyFraming == 3 || BodyFraming == 2)
 					{
 						throw new ApiException(164, "Connection was closed before all chunked data was received. Chunked data is incomplete.");
 					}
 
-					if (fok == 1 && fom > 0)
+					if (BodyFraming == 1 && BodyBytesLeft > 0)
 					{
 						throw new ApiException(165, "Connection was closed before all data was received. Http response data is incomplete.");
 					}
 				}
 
 				WriteVerbose("Transfer Complete", "Info");
-				WriteInfo("Response: " + fpn + ", " + fon.ToString() + " Bytes Transferred");
+				WriteInfo("Response: " + ResponseStatus + ", " + fon.ToString() + " Bytes Transferred");
 				// pendingError is raised only when VH accepts the status line.
-				if (pendingError != null && StringUtil2.IsNullOrEmpty(fpn))
+				if (pendingError != null && StringUtil2.IsNullOrEmpty(ResponseStatus))
 				{
 					throw new ApiException(pendingError);
 				}
@@ -332,7 +332,7 @@ namespace CloudStorage
 				int responseCode = -1;
 				try
 				{
-					responseCode = int.Parse(LM(fpn).Trim());
+					responseCode = int.Parse(LM(ResponseStatus).Trim());
 				}
 				catch (Exception)
 				{
@@ -340,10 +340,10 @@ namespace CloudStorage
 
 				// A 401 or 407 challenge fires the end event here, and the event after the finally
 				// block also fires when the code returns normally.
-				if ((responseCode == 401 || responseCode == 407) && fpe.Length == 0) FireEndTransfer(1);
+				if ((responseCode == 401 || responseCode == 407) && RedirectLocation.Length == 0) FireEndTransfer(1);
 			}
 
-			if (fpe.Length == 0) FireEndTransfer(1);
+			if (RedirectLocation.Length == 0) FireEndTransfer(1);
 		}
 	}
 }

@@ -47,7 +47,7 @@ internal partial class HttpRequestSender : FormUploader
             // Counters and per request text are reset first so that nothing from an earlier
             // request carries over.
             Owner.transferCounters[1].total = 0L;
-            Owner.fpn = "";
+            Owner.ResponseStatus = "";
             Owner.fpu =  "";
             Owner.fpv = "";
             Owner.fqz .Clear();
@@ -58,7 +58,7 @@ internal partial class HttpRequestSender : FormUploader
             }
             else
             {
-                Owner.WriteInfo("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.fpo + ") to " + Owner.ew());
+                Owner.WriteInfo("Already Connected. Sending Request: "  + Method + " (HTTP " + Owner.HttpVersion + ") to " + Owner.ew());
             }
 
             // A nonempty fqn overrides the value passed in.
@@ -95,14 +95,14 @@ internal partial class HttpRequestSender : FormUploader
             try
             {
                 await Owner.SendWholeAsync(Owner.c, 1);
-                if (Owner.fos) Owner.@or(true);
+                if (Owner.ChunkedTransfer) Owner.@or(true);
                 BytesSent = 0;
                 // When compression is active the chunk count from eQ is used as the upload size;
                 // otherwise the size is D() plus the post data length, for example 1000 + 24 gives
                 // 1024.
                 if (HasBody && Owner.HasRequestBody())
                 {
-                    if (Owner.fra.J())
+                    if (Owner.ContentCodec.J())
                     {
                         ChunkCount = await Owner.eQ();
                         BytesSent = ChunkCount;
@@ -116,18 +116,18 @@ internal partial class HttpRequestSender : FormUploader
                 // A chunked request is still sent when the header text declares Transfer-Encoding
                 // chunked and no size is known, so a zero BytesSent does not skip the body in that
                 // case.
-                if (BytesSent > 0 || (Owner.fos && ResponseText.Contains("Transfer-Encoding: chunked")))
+                if (BytesSent > 0 || (Owner.ChunkedTransfer && ResponseText.Contains("Transfer-Encoding: chunked")))
                 {
                     Owner.WriteVerbose("Upload Size: "  + BytesSent, "Info");
                     Owner.transferCounters [0].total = BytesSent;
                     Owner.ggu = 0;
                     // Transfer events fire only when fpe is empty, unless fou forces them.
-                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
                     {
                         Owner.FireStartTransfer(0);
                     }
 
-                    if (Owner.fra.J())
+                    if (Owner.ContentCodec.J())
                     {
                         Payload = await Owner.et();
                         await Owner.D(Payload, "DeflateStream", true);
@@ -163,20 +163,20 @@ internal partial class HttpRequestSender : FormUploader
 
                     // The zero-length chunk "0\r\n\r\n" ends a chunked body; it is written only in
                     // chunked mode and only after every body part has been sent.
-                    if (Owner.fos)
+                    if (Owner.ChunkedTransfer)
                     {
                         await Owner.p("0\r\n\r\n", 1);
                         Owner.WriteVerbose("Sending Chunk: 0\r\n\r\n", "Info");
                     }
 
-                    if (Owner.fpe.Length == 0 || Owner.fou)
+                    if (Owner.RedirectLocation.Length == 0 || Owner.TrackProgress)
                     {
                         Owner.FireEndTransfer(0);
                     }
                 }
                 else
                 {
-                    if (Owner.fou)
+                    if (Owner.TrackProgress)
                     {
                         Owner.FireStartTransfer(0);
                         Owner.FireEndTransfer(0);
@@ -253,7 +253,7 @@ internal partial class HttpRequestSender : FormUploader
             }
             else
             {
-                owner.WriteInfo("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.fpo + ") to " + owner.ew());
+                owner.WriteInfo("Already Connected. Sending Request: "  + requestUrl + " (HTTP " + owner.HttpVersion + ") to " + owner.ew());
             }
 
             if (owner.fqn.Length > 0) { requestUrl = owner.fqn; }
@@ -326,7 +326,7 @@ internal partial class HttpRequestSender : FormUploader
                     await owner.Http2Session.mm();
                 }
 
-                if (owner.fos) owner.@or(true);
+                if (owner.ChunkedTransfer) owner.@or(true);
                 uploadSize = 0;
                 if (hasBody && owner.HasRequestBody())
                 {
@@ -337,16 +337,16 @@ internal partial class HttpRequestSender : FormUploader
                 requestBody = responseStream;
                 responseStream = null;
                 // The second argument is true only when there is no body to upload.
-                await owner.Http2Session.U(requestBody, uploadSize == 0 && !(owner.fos && owner.uploadStream != null));
+                await owner.Http2Session.U(requestBody, uploadSize == 0 && !(owner.ChunkedTransfer && owner.uploadStream != null));
                 // An upload also counts as pending for a chunked upload stream of unknown size,
                 // where uploadSize is zero.
-                uploadPending = uploadSize > 0 || (owner.fos && owner.uploadStream != null);
+                uploadPending = uploadSize > 0 || (owner.ChunkedTransfer && owner.uploadStream != null);
                 if (uploadPending)
                 {
                     owner.WriteVerbose("Upload Size: "  + uploadSize, "Info");
                     owner.transferCounters [0].total = uploadSize;
                     owner.ggu = 0;
-                    if (owner.fpe.Length == 0 || owner.fou)
+                    if (owner.RedirectLocation.Length == 0 || owner.TrackProgress)
                     {
                         owner.FireStartTransfer(0);
                     }
@@ -379,7 +379,7 @@ internal partial class HttpRequestSender : FormUploader
                 }
                 else
                 {
-                    if (owner.fou) owner.FireStartTransfer(0);
+                    if (owner.TrackProgress) owner.FireStartTransfer(0);
                 }
 
                 owner.WriteVerbose("Request Sent", "Info");
@@ -404,7 +404,7 @@ internal partial class HttpRequestSender : FormUploader
             {
                 // The end event runs in a finally block so it still fires when dataInBuffer or the cleanup
                 // after it throws.
-                if ((uploadPending && owner.fpe.Length == 0) || owner.fou) owner.FireEndTransfer(0);
+                if ((uploadPending && owner.RedirectLocation.Length == 0) || owner.TrackProgress) owner.FireEndTransfer(0);
             }
         }
 
@@ -432,7 +432,7 @@ internal partial class HttpRequestSender : FormUploader
             {
                 // Only the exact version string "3.0" takes the Http3Session path; every other version goes
                 // through iz.
-                if (owner.fpo.Equals("3.0"))
+                if (owner.HttpVersion.Equals("3.0"))
                 {
                     await owner.Http3Session.r(useAlternate);
                 }
