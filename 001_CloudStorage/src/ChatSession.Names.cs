@@ -33,7 +33,7 @@ namespace CloudStorage {
 		/// <summary>Sends bytes; mode 1 protocol text, 2 body data.</summary>
 		public Task SendWholeAsync(byte[] data, int mode) { return J(data, 0, data == null ? 0 : data.Length, mode); }
 		/// <summary>Closes the connection (forced: waits until it is down).</summary>
-		public Task f(bool graceful, bool forced) { return CloseAsync(graceful, forced); }
+		public Task CloseSessionAsync(bool graceful, bool forced) { return CloseAsync(graceful, forced); }
 		/// <summary>The hosts reached without the proxy.</summary>
 		public string ek() { return GetProxySettings(); }
 		/// <summary>The TLS options (bit 4: no ALPN).</summary>
@@ -103,6 +103,6 @@ namespace CloudStorage {
 			return accepted[0];
 		}
 		/// <summary>The error kept from the last operation (D), which v() throws.</summary>
-		public new ApiException awo { get { return base.awo as ApiException; } }
+		public new ApiException LastError { get { return base.awo as ApiException; } }
 	}
 }

@@ -14,7 +14,7 @@ try
     {
 await AcceptDataAsync(false);
 Connection.yV(false);
-await f(false, false);
+await CloseSessionAsync(false, false);
     }
 finally
     {
@@ -42,7 +42,7 @@ c = await Ln(httpMethod);
 await SendWholeAsync(c, 1);
 if (ggs == null)
     {
-S();
+DescribeAuthentication();
 ggs = new ReadBlockingStream(awr, Connection);
     }
     await v(true, 0L);

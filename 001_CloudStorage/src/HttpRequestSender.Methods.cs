@@ -38,7 +38,7 @@ namespace CloudStorage
 
 		public virtual void LogRequest(string name, string value, string domain, string path, string expires, bool secure)
 		{
-			if (this.eventListener != null && this.awo == null)
+			if (this.eventListener != null && this.LastError == null)
 			{
 				this.eventListener.m(name, value, domain, path, expires, secure);
 			}
@@ -211,7 +211,7 @@ namespace CloudStorage
 					await Connection.a();
 					await this.HandleErrorAsync(null);
 					this.@or(false);
-					await this.f(false, false);
+					await this.CloseSessionAsync(false, false);
 				}
 				finally
 				{

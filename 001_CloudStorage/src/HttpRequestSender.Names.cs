@@ -362,7 +362,7 @@ namespace CloudStorage {
 			return Task.FromResult(0);
 		}
 
-		private Task CloseConnectionAsync(bool force) { return f(force, false); }
+		private Task CloseConnectionAsync(bool force) { return CloseSessionAsync(force, false); }
 
 		/// <summary>Sends one request: HTTP/3 through the QUIC session, HTTP/2 through the HTTP/2 session, else HTTP/1.x.</summary>
 		private Task e(string method, bool hasBody) {

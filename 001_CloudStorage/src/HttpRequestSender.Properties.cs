@@ -450,7 +450,7 @@ namespace CloudStorage
 					// Were being redirected, ensure our new URL isn't the same as the old one.
 					if (!this.allowSameUrl && url.Equals(this.proxyUrl))
 					{
-						AsyncHelper.RunSync(this.f(false, false));
+						AsyncHelper.RunSync(this.CloseSessionAsync(false, false));
 						string message = "Attempting to redirect to identical URL.  Aborting connection.";
 						throw new ApiException(151, message);
 					}
@@ -481,7 +481,7 @@ namespace CloudStorage
 				// See if we need to disconnect because of remote server change.
 				if (!(StringUtil2.EqualsIgnoreCase(this.urlScheme, hostResult[0]) && StringUtil2.EqualsIgnoreCase(this.serverHost, serverHostResult[0])) || !(this.port == portResult[0]))
 				{
-					AsyncHelper.RunSync(this.f(false, false));
+					AsyncHelper.RunSync(this.CloseSessionAsync(false, false));
 					reconnected = true;
 				}
 				if (hostResult[0].Length > 0)
@@ -704,7 +704,7 @@ namespace CloudStorage
 						scheme = this.ProxySettings.GetAuthSchemeName();
 						this.LogVerbose("Proxy AuthScheme: " + scheme, "Info");
 						this.ProxySettings.authorizationValue = this.authScheme + " " + this.D(this.authScheme, this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), this.serverHost, this.certificatePassword);
-						this.LogVerbose(base.S(), "ProxyRequest");
+						this.LogVerbose(base.DescribeAuthentication(), "ProxyRequest");
 					}
 				break;
 				case 5:
@@ -719,7 +719,7 @@ namespace CloudStorage
 						if (StringUtil2.IsNullOrEmpty(servicePrincipal))
 							servicePrincipal = "HTTP/" + this.serverHost;
 						this.ProxySettings.authorizationValue = "Negotiate " + this.D("Negotiate", this.ProxySettings.GetProxyUser(), this.ProxySettings.GetProxyPassword(), servicePrincipal, this.certificatePassword);
-						this.LogVerbose(base.S(), "ProxyRequest");
+						this.LogVerbose(base.DescribeAuthentication(), "ProxyRequest");
 					}
 				break;
 			}
@@ -1109,7 +1109,7 @@ namespace CloudStorage
 		public virtual void FireHeader(string name, string value)
 		{
 			// Header events are suppressed while awo is set.
-			if (this.eventListener != null && this.awo == null)
+			if (this.eventListener != null && this.LastError == null)
 				this.eventListener.q(name, value);
 		}
 	}

@@ -294,7 +294,7 @@ namespace CloudStorage
                   try
                   {
                     // Errors from f are ignored here so that the chunk error is still passed to D.
-                    await f(false, false);
+                    await CloseSessionAsync(false, false);
                   }
                   catch (ApiException)
                   {

@@ -267,9 +267,9 @@ namespace CloudStorage
 					bool[] flags = new bool[] { !connectionClose };
 					redirected = false;
 					bool needsRetry = false;
-					if (awo != null)
+					if (LastError != null)
 					{
-						int statusCode = awo.GetCode();
+						int statusCode = LastError.GetCode();
 						switch (statusCode)
 						{
 							case 151:
@@ -303,7 +303,7 @@ namespace CloudStorage
 					keepAlive = !(connectionClose || flags[0] || needsRetry);
 					if (flags[0])
 					{
-						await f(false, false);
+						await CloseSessionAsync(false, false);
 						keepAlive = true;
 					}
 					if (keepAlive)
@@ -376,7 +376,7 @@ namespace CloudStorage
 					{
 						if (trace) WriteVerbose("AuthScheme: NTLM", "Info");
 						Authorization = fpw + " " + D(fpw, AuthUser, authPassword, ServerHost, fpx);
-						if (trace) WriteVerbose(this.S(), "Info");
+						if (trace) WriteVerbose(this.DescribeAuthentication(), "Info");
 					}
 					break;
 				case 5:
@@ -412,7 +412,7 @@ namespace CloudStorage
 						else
 						{
 							Authorization = D("Negotiate", AuthUser, authPassword, spn, fpx);
-							if (trace) WriteVerbose(this.S(), "Info");
+							if (trace) WriteVerbose(this.DescribeAuthentication(), "Info");
 						}
 						// frg is computed from the bare token, before the "Negotiate " prefix is
 						// added.

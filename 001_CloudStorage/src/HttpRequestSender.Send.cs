@@ -289,9 +289,9 @@ namespace CloudStorage
 					}
 				}
 
-				if (pendingError == null && awo != null)
+				if (pendingError == null && LastError != null)
 				{
-					throw awo;
+					throw LastError;
 				}
 
 				// Waits until foj is 3, or until foi is 3 and foj is 2.
