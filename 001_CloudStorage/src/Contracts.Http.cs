@@ -21,14 +21,14 @@ namespace CloudStorage {
 		public static string M(string method) { return method == null ? "" : method.Trim().ToUpperInvariant(); }
 
 		/// <summary>True when the response body goes to a file or stream rather than to memory.</summary>
-		public bool n() { return j.Length > 0 || ResponseTarget != null; }
+		public bool WritesResponseToTarget() { return j.Length > 0 || ResponseTarget != null; }
 		/// <summary>LocalFile: the file that the response body is written to.</summary>
 		public void a(object value) { j = value == null ? "" : value.ToString(); }
 		/// <summary>The stream that the response body is written to (a caller's stream, or the LocalFile opened for it).</summary>
-		public void r(object value) { ResponseTarget = value as IAuthMethod; }
+		public void SetResponseTarget(object value) { ResponseTarget = value as IAuthMethod; }
 		protected internal IAuthMethod ResponseTarget;
 		/// <summary>AttachedFile: the local file sent as the request body.</summary>
-		public void U(string value) { k = value ?? ""; }
+		public void SetAttachedFilePath(string value) { k = value ?? ""; }
 		/// <summary>Sends text on the connection, in the component's charset; mode 1 protocol text, 2 body data.</summary>
 		public Task p(string text, int mode) {
 			byte[] data = awn.Encode(text ?? "");

@@ -147,7 +147,7 @@ namespace CloudStorage
 
 		public async Task ExecuteRequestAsync(IAuthMethod request)
 		{
-			this.r(request);
+			this.SetResponseTarget(request);
 			if (request != null)
 			{
 				this.j = "";

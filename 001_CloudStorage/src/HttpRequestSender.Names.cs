@@ -271,7 +271,7 @@ namespace CloudStorage {
 		protected internal void q(string value) { authorizationString = value ?? ""; authorization = authorizationString; }
 		private void @or(bool streaming) { uploadStreaming = streaming; }
 		private bool PreservesResponse() { return isResuming; }
-		private bool IsParsingResponse() { return ((FormUploader)this).n(); }
+		private bool IsParsingResponse() { return ((FormUploader)this).WritesResponseToTarget(); }
 		/// <summary>Resets the status, the response headers and the redirect target of one attempt.</summary>
 		private void G() { ResetCounters(); }
 		protected internal void to() { outputBuffer.Reset(); }
@@ -436,7 +436,7 @@ namespace CloudStorage {
 			}
 		}
 		private IAuthMethod CreateResponseTarget() { return eC(); }
-		private void OpenResponseTarget(IAuthMethod target) { this.r(target); }
+		private void OpenResponseTarget(IAuthMethod target) { this.SetResponseTarget(target); }
 
 		/// <summary>Writes response body bytes to the target stream that r() set.</summary>
 		private async Task J(byte[] buffer, int offset, int count, byte[] extra) {
@@ -509,7 +509,7 @@ namespace CloudStorage {
 		protected internal Task K(IAuthMethod source) { return l(source); }
 		protected internal void Y(IAuthMethod source) { uploadStream = source; }
 		/// <summary>The stream the response body goes to (in place of LocalFile).</summary>
-		protected internal void W(IAuthMethod target) { this.r(target); }
+		protected internal void W(IAuthMethod target) { this.SetResponseTarget(target); }
 		protected internal IAuthMethod x() { return ResponseTarget; }
 		/// <summary>The capture of the request body (TransferredRequest on).</summary>
 		protected internal ByteBuffer3 fqq { get { return RequestStream ?? new ByteBuffer3(); } }

@@ -34,7 +34,7 @@ namespace CloudStorage
         }
         if (RedirectLocation.Length == 0)
         {
-          bool HasBody = ((FormUploader)this).n();
+          bool HasBody = ((FormUploader)this).WritesResponseToTarget();
           // Phase 1 keeps the body for 200 and 206, or for any status when w is non-empty.
           if (StatusCode != 200 && (StatusCode != 206 && w.Length == 0))
           {
@@ -48,7 +48,7 @@ namespace CloudStorage
             {
               try
               {
-                this.r(eC());
+                this.SetResponseTarget(eC());
               }
               catch (ApiException HeaderError)
               {
@@ -209,7 +209,7 @@ namespace CloudStorage
               foj = 2;
               if (RedirectLocation.Length == 0)
               {
-                bool Flag = ((FormUploader)this).n();
+                bool Flag = ((FormUploader)this).WritesResponseToTarget();
                 // The body is dropped only when the status is not 200, 201 or 206 and w is empty.
                 // Phase 1 uses the same test but without 201.
                 if (Index != 200 && Index != 201 && (Index != 206 && w.Length == 0))
@@ -223,7 +223,7 @@ namespace CloudStorage
                   {
                     try
                     {
-                      this.r(eC());
+                      this.SetResponseTarget(eC());
                     }
                     catch (ApiException HeaderError)
                     {

@@ -318,7 +318,7 @@ namespace CloudStorage {
 		}
 		public virtual void PrepareRequest(IAuthMethod source)
 		{
-			this.r(source);
+			this.SetResponseTarget(source);
 			// base.j is cleared only when a source is given.
 			if (source != null) base.j = "";
 		}

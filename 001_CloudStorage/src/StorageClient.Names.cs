@@ -53,7 +53,7 @@ namespace CloudStorage {
 		private void SetContentType(string value) { SetRequestContentType(value); }
 		private void SetRequestUrl(string url) { SetTargetUrl(url); }
 		private void SetRequestBody(byte[] data, int offset, int count) { SetBodyBytes(data, offset, count); }
-		private void SetUploadFile(string path) { this.U(path); }
+		private void SetUploadFile(string path) { this.SetAttachedFilePath(path); }
 		private void ResetResponse() { ClearResponse(); }
 		private string GetNodeValue() { return GetResponseText(); }
 		private Task<bool> HasNodeAsync(string path) { return TrySelectAsync(path); }

@@ -849,13 +849,13 @@ namespace CloudStorage {
       if (StartByte > 0L || !DisableResume && RangeHeader.Length() > 0 && !RangeHeader.StartsWith("0-")) {
         if (!encrypted || !IsEncryptionConfigured()) {
           if (LocalFileStore.uz() > 0) {
-            r(true);
+            SetResponseTarget(true);
           }
         }
         else {
           if (DownloadStream != null) throw new ApiException(609, "Resuming a download of an encrypted file to a stream is not supported.");
           if (DownloadTempFile.Length() > 0) {
-            r(true);
+            SetResponseTarget(true);
           }
         }
       }
@@ -895,7 +895,7 @@ namespace CloudStorage {
 
     protected internal void FinishTransfer() {
       EndProgress();
-      r(false);
+      SetResponseTarget(false);
       ApplyDataLimit(false);
       ResetRequestState();
     }
@@ -916,7 +916,7 @@ namespace CloudStorage {
 
     protected internal async System.Threading.Tasks.Task<bool> CanSkipUploadAsync(string remotePath) {
       if (GetLength(remotePath) > 0) {
-        this.U(remotePath);
+        this.SetAttachedFilePath(remotePath);
         return false;
       }
       if (UploadStream != null) {
@@ -924,7 +924,7 @@ namespace CloudStorage {
         return false;
       }
       if (LocalFileStore.uz() > 0) {
-        this.U(this.GetLocalFilePath());
+        this.SetAttachedFilePath(this.GetLocalFilePath());
         return false;
       }
       return true;
@@ -1200,7 +1200,7 @@ namespace CloudStorage {
       RequestHeaders.Clear();
       AdditionalHeaders.Clear();
       base.a("");
-      this.U("");
+      this.SetAttachedFilePath("");
       IAuthMethod stream = x();
       base.W(null);
       base.Y(null);

@@ -112,11 +112,11 @@ namespace CloudStorage.Tests {
         string file = Path.GetTempFileName();
         File.WriteAllText(file, "file contents");
         http.SetPostData(null);
-        http.U(file);
+        http.SetAttachedFilePath(file);
         await http.PostAsync();
         Assert.EndsWith("\r\n\r\nfile contents", server.Requests.Take());
         File.Delete(file);
-        http.U("");
+        http.SetAttachedFilePath("");
 
         // A redirect is an error until FollowRedirects (here 1, always) lets the client follow it.
         var error = await Assert.ThrowsAsync<ApiException>(() => http.GetAsync(server.Url("/moved")));
