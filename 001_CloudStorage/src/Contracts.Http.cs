@@ -324,26 +324,26 @@ namespace CloudStorage {
 
 		public PartInfo() { }
 		/// <summary>Archive description.</summary>
-		public void C(object value) { description = value == null ? "" : value.ToString(); }
-		public string l() { return description; }
+		public void SetDescription(object value) { description = value == null ? "" : value.ToString(); }
+		public string GetDescription() { return description; }
 		/// <summary>Creation date of the upload.</summary>
-		public void p(object value) { creationDate = value == null ? "" : value.ToString(); }
-		public string v() { return creationDate; }
+		public void SetCreationDate(object value) { creationDate = value == null ? "" : value.ToString(); }
+		public string GetCreationDate() { return creationDate; }
 		/// <summary>Multipart upload id.</summary>
-		public void U(object value) { uploadId = value == null ? "" : value.ToString(); }
-		public string I() { return uploadId; }
+		public void SetUploadId(object value) { uploadId = value == null ? "" : value.ToString(); }
+		public string GetUploadId() { return uploadId; }
 		/// <summary>Size of the part in bytes.</summary>
-		public void l(long value) { size = value; }
-		public long Y() { return size; }
+		public void SetSize(long value) { size = value; }
+		public long GetSize() { return size; }
 		/// <summary>First byte of the part in the archive.</summary>
-		public void W(long value) { start = value; }
-		public long p() { return start; }
+		public void SetStart(long value) { start = value; }
+		public long GetStart() { return start; }
 		/// <summary>SHA-256 tree hash of the part, in hex.</summary>
-		public void b(object value) { treeHash = value == null ? "" : value.ToString(); }
-		public string T() { return treeHash; }
+		public void SetTreeHash(object value) { treeHash = value == null ? "" : value.ToString(); }
+		public string GetTreeHash() { return treeHash; }
 		/// <summary>ARN of the vault.</summary>
-		public void x(object value) { vaultArn = value == null ? "" : value.ToString(); }
-		public string W() { return vaultArn; }
+		public void SetVaultArn(object value) { vaultArn = value == null ? "" : value.ToString(); }
+		public string GetVaultArn() { return vaultArn; }
 	}
 
 	/// <summary>Cipher and hash helpers of the transfer encryption (TransferBase).</summary>

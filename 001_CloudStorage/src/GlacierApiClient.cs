@@ -740,8 +740,8 @@ namespace CloudStorage
 				PartInfo part = (PartInfo)parts[index];
 				TextBuffer2 hash = new TextBuffer2();
 				TextBuffer2 hexHash = new TextBuffer2();
-				archiveSize += part.Y();
-				hexHash.Set(part.T());
+				archiveSize += part.GetSize();
+				hexHash.Set(part.GetTreeHash());
 				// Part hashes arrive as hex and are turned back into raw bytes before being
 				// combined.
 				SignatureBuilder.U(hexHash, hash);
@@ -1113,15 +1113,15 @@ namespace CloudStorage
 				path.Append("]/");
 				ReadValue(path.GetText(), "RangeInBytes", range);
 				ReadValue(path.GetText(), "SHA256TreeHash", hash);
-				part.C(description.GetText());
-				part.p(creationDate.GetText());
-				part.U(upload.GetText());
-				part.l(GetRangeLength(range.GetText()));
-				part.W(GetRangeStart(range.GetText()));
-				part.x(vaultArn.GetText());
-				part.b(hash.GetText());
+				part.SetDescription(description.GetText());
+				part.SetCreationDate(creationDate.GetText());
+				part.SetUploadId(upload.GetText());
+				part.SetSize(GetRangeLength(range.GetText()));
+				part.SetStart(GetRangeStart(range.GetText()));
+				part.SetVaultArn(vaultArn.GetText());
+				part.SetTreeHash(hash.GetText());
 				parts.Add(part);
-				FirePartList(part.l(), part.v(), part.I(), part.p(), part.Y(), part.T(), part.W());
+				FirePartList(part.GetDescription(), part.GetCreationDate(), part.GetUploadId(), part.GetStart(), part.GetSize(), part.GetTreeHash(), part.GetVaultArn());
 			}
 		}
 		private void ParseVaultList()
