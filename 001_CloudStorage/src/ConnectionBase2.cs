@@ -14,7 +14,7 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Whether the socket is open.</summary>
-		public bool a() { return active; }
+		public bool IsActive() { return active; }
 		protected void SetActive(bool value) { active = value; }
 	}
 
@@ -42,31 +42,31 @@ namespace CloudStorage {
 			this.context = context;
 		}
 
-		public int VX() { return logLevel; }
+		public int GetLogLevel() { return logLevel; }
 		/// <summary>Clears the error kept from an earlier operation.</summary>
-		public void Vt() { SetPendingError(null); }
+		public void ClearPendingError() { SetPendingError(null); }
 		/// <summary>Sets the remote host: the name that a connect gives (while the socket is closed), then the address
 		/// that each datagram comes from.</summary>
-		public void jV(string host) {
+		public void SetRemoteHost(string host) {
 			remoteHost = host ?? "";
-			if (!a()) hostName = remoteHost;
+			if (!IsActive()) hostName = remoteHost;
 		}
 		/// <summary>The host name given to the connect (the TLS server name).</summary>
 		public string GetRemoteHostName() { return hostName; }
-		public void jy(int port) { remotePort = port; }
-		public string ja() { return remoteHost; }
-		public int jB() { return remotePort; }
+		public void SetRemotePort(int port) { remotePort = port; }
+		public string GetRemoteHost() { return remoteHost; }
+		public int GetRemotePort() { return remotePort; }
 		public string jC() { return remoteHost; }
 		/// <summary>The local port of the socket (0 while it is closed).</summary>
-		public int jQ() {
+		public int GetLocalPort() {
 			Socket s = socket;
 			return s == null ? 0 : ((IPEndPoint)s.LocalEndPoint).Port;
 		}
 
 		/// <summary>Opens (true) or closes (false) the UDP socket; an open socket gets a receive thread.</summary>
-		public void C(bool value) {
+		public void SetSocketOpen(bool value) {
 			if (value) {
-				if (a()) throw new ServiceException(104, "Control is already Active.");
+				if (IsActive()) throw new ServiceException(104, "Control is already Active.");
 				IPAddress address = ResolveRemote();
 				socket = new Socket(address.AddressFamily, SocketType.Dgram, ProtocolType.Udp);
 				socket.Bind(new IPEndPoint(address.AddressFamily == AddressFamily.InterNetworkV6 ? IPAddress.IPv6Any : IPAddress.Any, 0));
@@ -76,7 +76,7 @@ namespace CloudStorage {
 				receiver.Name = "QUIC-Receive-Thread";
 				receiver.Start(socket);
 			}
-			else if (a()) {
+			else if (IsActive()) {
 				SetActive(false);
 				Socket s = socket;
 				socket = null;
@@ -112,7 +112,7 @@ namespace CloudStorage {
 		private void ReceiveLoop(object state) {
 			Socket s = (Socket)state;
 			byte[] buffer = new byte[65535];
-			while (a() && socket == s) {
+			while (IsActive() && socket == s) {
 				EndPoint from = new IPEndPoint(s.AddressFamily == AddressFamily.InterNetworkV6 ? IPAddress.IPv6Any : IPAddress.Any, 0);
 				int length;
 				try {
@@ -122,7 +122,7 @@ namespace CloudStorage {
 					break;
 				}
 				catch (SocketException error) {
-					if (!a() || socket != s) break;
+					if (!IsActive() || socket != s) break;
 					// A port-unreachable answer to an earlier send is not fatal for UDP.
 					if (error.SocketErrorCode == SocketError.ConnectionReset) continue;
 					SetPendingError(new ServiceException(error.ErrorCode, error.Message));

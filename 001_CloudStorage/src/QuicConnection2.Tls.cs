@@ -7,7 +7,7 @@ namespace CloudStorage {
 		public long GetInitialMaxData() { return defaultStreamWindow; }
 		long IQuicConnection.GetStreamWindow() { return GetStreamReceiveWindow(); }
 		string IQuicConnection.GetRemoteHostName() { return GetRemoteHostName(); }
-		string IQuicConnection.GetRemoteHost() { return ja(); }
+		string IQuicConnection.GetRemoteHost() { return GetRemoteHost(); }
 		Task IQuicConnection.SendClientHelloAsync(byte[] handshakeData) {
 			SendHandshakeData(handshakeData);
 			return Task.FromResult(0);

@@ -216,8 +216,8 @@ namespace CloudStorage
         {
             if (this.IsConnected())
                 return;
-            jV(host);
-            this.jy(port);
+            SetRemoteHost(host);
+            this.SetRemotePort(port);
             PerformAction(0);
         }
         internal override void CheckIdleTimeout(int timeout)
@@ -333,8 +333,8 @@ namespace CloudStorage
             try
             {
                 PacketBuffer2 buffer = new PacketBuffer2(datagram);
-                jV(remoteHost);
-                this.jy(remotePort);
+                SetRemoteHost(remoteHost);
+                this.SetRemotePort(remotePort);
                 if (this.IsServerRole())
                 {
                     // Packets are processed one at a time from a datagram that may hold several.
@@ -388,7 +388,7 @@ namespace CloudStorage
         {
             lock (syncLock)
             {
-                Vt();
+                ClearPendingError();
                 switch (action)
                 {
                     case 0:
@@ -406,9 +406,9 @@ namespace CloudStorage
                         state = 1;
                         // The sender thread is started only when the base lifecycle check reports
                         // false.
-                        if (!this.a())
+                        if (!this.IsActive())
                         {
-                            this.C(true);
+                            this.SetSocketOpen(true);
                             this.StartSenderThread();
                         }
 
@@ -561,7 +561,7 @@ namespace CloudStorage
 
                 try
                 {
-                    this.C(false);
+                    this.SetSocketOpen(false);
                 }
                 catch (System.Exception)
                 {
@@ -574,7 +574,7 @@ namespace CloudStorage
 
         private void ProcessPacket(QuicPacket packet)
         {
-            if (!(VX() < 2))
+            if (!(GetLogLevel() < 2))
             {
                 LogVerbose("<==" + packet.ToString());
             }
@@ -945,21 +945,21 @@ namespace CloudStorage
         }
         public void LogDebug(string message)
         {
-            if (!(VX() < 3))
+            if (!(GetLogLevel() < 3))
             {
                 this.WriteLog(3, message, "DEBUG");
             }
         }
         public void LogVerbose(string message)
         {
-            if (!(VX() < 2))
+            if (!(GetLogLevel() < 2))
             {
                 this.WriteLog(2, message, "VERB");
             }
         }
         public void LogInfo(string message)
         {
-            if (!(VX() < 1))
+            if (!(GetLogLevel() < 1))
             {
                 this.WriteLog(1, message, "INFO");
             }
@@ -1438,7 +1438,7 @@ namespace CloudStorage
                 sendBuffer.ResetBuffer();
                 packet.WriteProtected(sendBuffer, this.tls);
                 ackTracker.OnPacketReceived(packet);
-                if (!(VX() < 2))
+                if (!(GetLogLevel() < 2))
                 {
                     LogVerbose("==>" + packet.ToString());
                 }
@@ -1446,7 +1446,7 @@ namespace CloudStorage
                 if (transport != null)
                 {
                     byte[] bytes = sendBuffer.ToArray();
-                    transport.SendAsync(bytes, this.jC(), jQ()).GetAwaiter().GetResult();
+                    transport.SendAsync(bytes, this.jC(), GetLocalPort()).GetAwaiter().GetResult();
                 }
                 else
                 {
@@ -1862,7 +1862,7 @@ namespace CloudStorage
                         {
                             // Replays queued datagrams with the stored remote host and port. A
                             // failing packet is reported, and the remaining ones are still tried.
-                            ProcessDatagram((byte[])queuedHandshakePackets[index], ja(), jB());
+                            ProcessDatagram((byte[])queuedHandshakePackets[index], GetRemoteHost(), GetRemotePort());
                             this.S();
                         }
                         catch (System.Exception error)
@@ -1884,7 +1884,7 @@ namespace CloudStorage
                     {
                         try
                         {
-                            ProcessDatagram((byte[])queuedAppPackets[index], ja(), jB());
+                            ProcessDatagram((byte[])queuedAppPackets[index], GetRemoteHost(), GetRemotePort());
                             this.S();
                         }
                         catch (System.Exception error)
