@@ -73,21 +73,21 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Receiving a reply: while off, what arrives is kept and handed on once it is on again.</summary>
-		public void yV(bool value) {
+		public void SetReceiving(bool value) {
 			receiving = value;
 			Pump();
 		}
 
 		/// <summary>Byte-count mode (outside line mode): hands on at most count bytes in all, then keeps
 		/// what follows until the mode changes; 0 hands on everything.</summary>
-		public void yu(int count) {
+		public void SetByteLimit(int count) {
 			byteLimit = count > 0 ? count : 0;
 			limitReached = false;
 			Pump();
 		}
 
 		/// <summary>Waits until the writes under way are out.</summary>
-		public async Task a() {
+		public async Task FlushWritesAsync() {
 			await writeLock.WaitAsync();
 			try {
 				System.IO.Stream target = stream;

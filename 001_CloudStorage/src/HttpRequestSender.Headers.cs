@@ -13,7 +13,7 @@ if ((buffer == null || buffer.Length == 0) || count == 0)
 try
     {
 await AcceptDataAsync(false);
-Connection.yV(false);
+Connection.SetReceiving(false);
 await CloseSessionAsync(false, false);
     }
 finally

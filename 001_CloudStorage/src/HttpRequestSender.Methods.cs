@@ -203,12 +203,12 @@ namespace CloudStorage
 				{
 					while (this.IsConnected() && ((WriteQueueStream)this.uploadStream).GetQueuedBytes() > 0L)
 					{
-						await Connection.a();
+						await Connection.FlushWritesAsync();
 					}
 					// A zero-length chunk followed by a blank line terminates an HTTP/1.1 chunked
 					// body.
 					await this.p("0\r\n\r\n", 1);
-					await Connection.a();
+					await Connection.FlushWritesAsync();
 					await this.HandleErrorAsync(null);
 					this.@or(false);
 					await this.CloseSessionAsync(false, false);

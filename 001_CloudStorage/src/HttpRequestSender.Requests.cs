@@ -13,7 +13,7 @@ namespace CloudStorage
 			await AcceptDataAsync(false);
 			JB(flush);
 			oE(flush ? CharsetHolder.awe : CharsetHolder.awa);
-			Connection.yu((int)byteCount);
+			Connection.SetByteLimit((int)byteCount);
 			await AcceptDataAsync(completed);
 		}
 

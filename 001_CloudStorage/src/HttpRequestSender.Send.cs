@@ -246,7 +246,7 @@ namespace CloudStorage
 		{
 			try
 			{
-				Connection.yV(true);
+				Connection.SetReceiving(true);
 				foj = 0;
 				await v(true, 0L);
 				while (HasConnection() && foj == 0)
@@ -328,7 +328,7 @@ namespace CloudStorage
 			finally
 			{
 				await AcceptDataAsync(false);
-				Connection.yV(false);
+				Connection.SetReceiving(false);
 				int responseCode = -1;
 				try
 				{
