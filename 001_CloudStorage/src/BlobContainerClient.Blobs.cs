@@ -23,7 +23,7 @@ namespace CloudStorage{
 			if(!(AccumulatePages) || clx.Length() == 0){O.Clear();}
 			await fm();
 			// With no NextMarker in the response the marker is cleared, which marks the last page.
-			if(!(await C("/EnumerationResults/NextMarker", clx))){clx.Clear();}
+			if(!(await TryReadPathAsync("/EnumerationResults/NextMarker", clx))){clx.Clear();}
 		}
     
 		public async Task GetBlockListAsync(string blobName, int listType){
@@ -78,7 +78,7 @@ namespace CloudStorage{
 			if(!(AccumulatePages) || clu.Length() == 0){m.Clear();}
 			if(!(cmw) || clu.Length() == 0){cmn.Clear();}
 			await mZ();
-			if(!(await C("/EnumerationResults/NextMarker", clu))){clu.Clear();}
+			if(!(await TryReadPathAsync("/EnumerationResults/NextMarker", clu))){clu.Clear();}
 		}
     
 		public async Task GetPageRangesAsync(string blobName){

@@ -55,19 +55,19 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
     // Clearing first keeps ranges from an earlier response out of the list.
     pageRanges.Clear();
 
-    base.U("/PageList");
+    base.SelectPath("/PageList");
     // Element positions are one-based here, so i runs from 1 to the element count j inclusive.
     for (int j = base.C(), i = 1; i <= j; i++) {
       ByteRange pr = new ByteRange();
-      H("/PageList", i);
+      SelectChild("/PageList", i);
       // A range is marked cleared only when its element name compares equal to "ClearRange".
       pr.W(CompareNames("ClearRange", base.q()) == 0);
 
       U("/PageList", i, "/Start");
-      pr.l(base.Z());
+      pr.l(base.GetNodeNumber());
 
       U("/PageList", i, "/End");
-      pr.p(base.Z());
+      pr.p(base.GetNodeNumber());
       pageRanges.Add(pr);
     }
   }

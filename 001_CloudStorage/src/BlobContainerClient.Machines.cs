@@ -12,7 +12,7 @@ namespace CloudStorage {
           if (state < 0) {
             // Positions the reader on the container list so C() returns how many containers the
             // reply holds.
-            Owner.U("/EnumerationResults/Containers");
+            Owner.SelectPath("/EnumerationResults/Containers");
             containerCount = Owner.C();
             this.buffer = new TextBuffer2();
             containerIndex = 1;
@@ -21,7 +21,7 @@ namespace CloudStorage {
           // walks containers 1..containerCount, so an empty listing raises no events.
           while (state >= 0 || containerIndex <= containerCount) {
             if (state < 0) {
-              Owner.H("/EnumerationResults/Containers", containerIndex);
+              Owner.SelectChild("/EnumerationResults/Containers", containerIndex);
               this.buffer.Set(Owner.W());
               container = new ResponseDetails();
               // Each property probe is awaited in turn; the numeric argument to Suspend is the
@@ -115,7 +115,7 @@ namespace CloudStorage {
               this.buffer.Set(Owner.W());
               listingLimit = Owner.C();
               for (listingIndex = 1; listingIndex <= listingLimit; listingIndex++) {
-                Owner.H(this.buffer.GetText(), listingIndex);
+                Owner.SelectChild(this.buffer.GetText(), listingIndex);
                 // Entries whose name is "x-ms-invalid-name" are not reported as metadata.
                 if (Owner.CompareNames("x-ms-invalid-name", Owner.q()) != 0) {
                   Owner.FireMetadataList(container.GetSummary(), "", "", Owner.q(), Owner.GetNodeText());

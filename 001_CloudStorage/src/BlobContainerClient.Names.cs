@@ -176,11 +176,11 @@ namespace CloudStorage {
     /// <summary>Reads the blobs and prefixes of a list answer into m and cmn, raising BlobList, PrefixList and
     /// MetadataList.</summary>
     private async Task mZ() {
-      base.U("/EnumerationResults/Blobs");
+      base.SelectPath("/EnumerationResults/Blobs");
       int count = base.C();
       for (int index = 1; index <= count; index++) {
         string item = "/EnumerationResults/Blobs/[" + index + "]";
-        H("/EnumerationResults/Blobs", index);
+        SelectChild("/EnumerationResults/Blobs", index);
         if (CompareNames("BlobPrefix", base.q()) == 0) {
           if (await n(item, "/Name")) {
             cmn.Add(GetNodeText());
@@ -220,7 +220,7 @@ namespace CloudStorage {
         if (cmj && await n(item, "/Metadata")) {
           int entries = base.C();
           for (int entry = 1; entry <= entries; entry++) {
-            H(item + "/Metadata", entry);
+            SelectChild(item + "/Metadata", entry);
             if (CompareNames("x-ms-invalid-name", base.q()) != 0) FireMetadataList(containerName.GetText(), blob.GetTag(), blob.GetPrefix(), base.q(), GetNodeText());
           }
         }
@@ -375,7 +375,7 @@ namespace CloudStorage {
             }
             if (state < 1) {
               if (state == 0) TakeResult();
-              Owner.U("/Error/Code");
+              Owner.SelectPath("/Error/Code");
               innerContext.Format("Server Error [%s]", new object[] { Owner.GetNodeText() });
               if (Suspend(Owner.T("/Error/Message"), 1)) return;
             }

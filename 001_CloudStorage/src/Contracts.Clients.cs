@@ -255,7 +255,7 @@ namespace CloudStorage {
 			return count;
 		}
 		/// <summary>Reads the value at an XML path of the response; false when absent.</summary>
-		public Task<bool> C(string path, TextBuffer2 value) {
+		public Task<bool> TryReadPathAsync(string path, TextBuffer2 value) {
 			System.Xml.XmlNode node = Find(path);
 			if (node == null) return Task.FromResult(false);
 			selected = node;
@@ -274,18 +274,18 @@ namespace CloudStorage {
 		/// <summary>The selected element's name.</summary>
 		public string q() { return selected == null ? "" : selected.LocalName; }
 		/// <summary>Selects the node at a path; error 102 when there is none.</summary>
-		public void U(string value) { Select(value); }
+		public void SelectPath(string value) { Select(value); }
 		/// <summary>Selects sub under the index-th (1-based) child of path.</summary>
 		public void U(string name, int value, string defaultValue) { Select(name + "/*[" + value + "]" + defaultValue); }
 		/// <summary>Reads the text at path + sub into target ("" when absent).</summary>
-		public void U(string name, string value, TextBuffer2 target) {
+		public void ReadPathText(string name, string value, TextBuffer2 target) {
 			System.Xml.XmlNode node = Find(name + value);
 			target.Set(node == null ? "" : node.InnerText);
 		}
 		/// <summary>Selects the index-th (1-based) child of path.</summary>
-		public void H(string path, int index) { Select(path + "/*[" + index + "]"); }
+		public void SelectChild(string path, int index) { Select(path + "/*[" + index + "]"); }
 		/// <summary>The selected node's text as a number (the clients read lengths and range ends with it).</summary>
-		public long Z() {
+		public long GetNodeNumber() {
 			long value;
 			return long.TryParse(GetNodeText().Trim(), System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, out value) ? value : 0;
 		}

@@ -481,7 +481,7 @@ namespace CloudStorage {
 	BuildUrl(shareName.GetText(), filePath, query);
 	AddHeader("comp", "rangelist");
 	await SendCommandAsync(query.GetText(), 1, "");
-	U("/Ranges");
+	SelectPath("/Ranges");
 	// Initialize the list before adding items
 	// to it.
 	rangeList.Clear();
@@ -491,9 +491,9 @@ namespace CloudStorage {
 		while (!(i > n)) {
 			range = new ByteRange();
 			U("/Ranges",i,"/Start");
-			range.l(Z());
+			range.l(GetNodeNumber());
 			U("/Ranges",i,"/End");
-			range.p(Z());
+			range.p(GetNodeNumber());
 			rangeList.Add(range);
 			i = i + 1;
 		}
@@ -520,7 +520,7 @@ namespace CloudStorage {
 		AddHeader("restype","share");
 		AddHeader("comp","stats");
 		await SendCommandAsync(query.GetText(), 1, "");
-		U("/ShareStats/ShareUsage");
+		SelectPath("/ShareStats/ShareUsage");
 		share.T(g());
 		shares.Clear();
 		shares.Add(share);
@@ -551,7 +551,7 @@ namespace CloudStorage {
 	if (!AccumulatePages || marker.Length() == 0)
 		entries.Clear();
 	ParseEntries(shareName.GetText(), file.GetText());
-	hasNext = await C("/EnumerationResults/NextMarker", marker);
+	hasNext = await TryReadPathAsync("/EnumerationResults/NextMarker", marker);
 	// With no NextMarker in the response, the marker is cleared so the next call starts from the
 	// beginning.
 	if (!hasNext) marker.Clear();
@@ -570,7 +570,7 @@ namespace CloudStorage {
 	if (!AccumulatePages || nextMarker.Length() == 0)
 		shares.Clear();
 	ParseShares();
-	hasNext = await C("/EnumerationResults/NextMarker", nextMarker);
+	hasNext = await TryReadPathAsync("/EnumerationResults/NextMarker", nextMarker);
 	// Clearing nextMarker on the last page makes a following call restart the share listing.
 	if (!hasNext) nextMarker.Clear();
 }
@@ -752,12 +752,12 @@ namespace CloudStorage {
 	entry.e(type);
 }
  private void ParseEntries(string share, string directory)  {
-	base.U("/EnumerationResults/Entries");
+	base.SelectPath("/EnumerationResults/Entries");
 	int count = C();
 	int type;
 	TextBuffer2 path = new TextBuffer2();
 	for (int i = 1; !(i > count); i++) {
-		H("/EnumerationResults/Entries", i);
+		SelectChild("/EnumerationResults/Entries", i);
 		// Any entry kind other than "File" is treated as a directory (1).
 		type = CompareNames("File", q()) == 0 ? 0 : 1;
 		path.Set(directory);
@@ -771,7 +771,7 @@ namespace CloudStorage {
 		entry.e(type);
 		if (type == 0) {
 			U("/EnumerationResults/Entries", i, "/Properties/Content-Length");
-			entry.g(Z());
+			entry.g(GetNodeNumber());
 		}
 		entries.Add(entry);
 		FireResourceList(entry.W(), entry.l(), entry.M(), entry.S(), entry.x(), entry.Y(), entry.b());
@@ -786,7 +786,7 @@ namespace CloudStorage {
 	entry.I(value.ToLong());
 }
  private void ParseShares()  {
-	base.U("/EnumerationResults/Shares");
+	base.SelectPath("/EnumerationResults/Shares");
 	int count = C();
 	for (int i = 1; !(i > count); i++) {
 		ShareEntry share = new ShareEntry();
@@ -1104,7 +1104,7 @@ namespace CloudStorage {
 	try {
 		iev.p(message.GetText());
 		await iev.b();
-		U("/Error/Code");
+		SelectPath("/Error/Code");
 		small.Format("Server Error [%s]", GetNodeText());
 		if (await T("/Error/Message")) {
 			small.Append(": ");

@@ -137,9 +137,9 @@ namespace CloudStorage {
 		}
 
 		/// <summary>Selects an XML path of the answer when it is there.</summary>
-		protected internal Task<bool> b(string path) { return C(path, new TextBuffer2()); }
+		protected internal Task<bool> b(string path) { return TryReadPathAsync(path, new TextBuffer2()); }
 		/// <summary>Selects an XML path of the answer when it is there (a field of a selected element).</summary>
-		protected internal new Task<bool> T(string path) { return C(path, new TextBuffer2()); }
+		protected internal new Task<bool> T(string path) { return TryReadPathAsync(path, new TextBuffer2()); }
 		/// <summary>The selected element's text.</summary>
 		protected internal string I() { return GetNodeText(); }
 		/// <summary>The selected element's text as a number (-1 when it is none).</summary>

@@ -64,7 +64,7 @@ namespace CloudStorage {
 			return "/" + node.LocalName + path;
 		}
 		/// <summary>The selected element's text as a number (0 when empty).</summary>
-		public long g() { return Z(); }
+		public long g() { return GetNodeNumber(); }
 		/// <summary>The selected element's text as a flag ("true").</summary>
 		public new bool v() { return string.Equals(GetNodeText().Trim(), "true", StringComparison.OrdinalIgnoreCase); }
 
