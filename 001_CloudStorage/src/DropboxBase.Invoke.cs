@@ -29,7 +29,7 @@ namespace CloudStorage {
             else
             {
                 // With neither a cursor nor a path, no JSON body is sent at all.
-                this.omitRequestBody = true;
+                this.skipContentType = true;
             }
             await this.SendCommandAsync("https://api.dropboxapi.com/2/sharing/list_shared_links", 2, this.jsonWriter.ToJson());
             // Earlier links are kept only when paging is being accumulated and this call continued
@@ -137,7 +137,7 @@ namespace CloudStorage {
 
             // An empty AccessToken means no request body is sent.
             if (this.LengthOf(AccessToken) == 0)
-                this.omitRequestBody = true;
+                this.skipContentType = true;
 
             this.BeginTransferCore(false, -1, false);
             await this.SendRequestAsync2(urlBuilder.GetText(), httpMethod, AccessToken, false);

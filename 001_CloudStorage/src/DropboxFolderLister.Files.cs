@@ -87,7 +87,7 @@ namespace CloudStorage
                     rangeBuffer.Append("-\r\n");
                     SetOtherHeaders(rangeBuffer.GetText());
                 }
-                omitRequestBody = true;
+                skipContentType = true;
                 BeginTransfer(overwrite);
                 await SendRequestAsync2(path, 2, @"", false);
             }

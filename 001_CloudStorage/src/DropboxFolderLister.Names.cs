@@ -39,22 +39,22 @@ namespace CloudStorage {
 
 		private UploadState requestContext { get { return requestOptions; } }
 		private new bool N { get { return includeDeletedEntries; } }
-		private bool dwh { get { return includeDeleted; } }
-		private bool autoRename { get { return includeDeleted; } }
+		private bool dwh { get { return renameIfExists; } }
+		private bool autoRename { get { return renameIfExists; } }
 		private TextBuffer2 updateRevision { get { return revisionId; } }
 		private TextBuffer2 nextChangeMarker { get { return latestCursor; } }
 		private ByteBuffer2 responseTarget { get { return content; } }
 		/// <summary>The request goes without the Authorization header (longpoll).</summary>
-		private bool skipAuthorization { get { return uploadStarted; } set { uploadStarted = value; } }
+		private bool skipAuthorization { get { return omitAuthorization; } set { omitAuthorization = value; } }
 		/// <summary>The request goes without a Content-Type (no body).</summary>
-		private bool omitRequestBody { get { return uploadFinished; } set { uploadFinished = value; } }
+		private bool skipContentType { get { return omitContentType; } set { omitContentType = value; } }
 		private ObjectList2 Resources { get { return j; } }
 		private IAuthMethod icm { get { return DownloadStream; } }
 		private IDropboxListing eventSink { get { return listener; } }
 		private JsonBodyWriter jsonWriter { get { return JsonBody; } }
 
-		public bool IsRenameIfExists() { return includeDeleted; }
-		public void SetRenameIfExists(bool value) { includeDeleted = value; }
+		public bool IsRenameIfExists() { return renameIfExists; }
+		public void SetRenameIfExists(bool value) { renameIfExists = value; }
 		private bool IncludeDeleted() { return includeDeletedEntries; }
 		private void SetSharedLinksMarker(string value) { sharedLinksCursor.Set(value); }
 		private void SetPageCursor(string value) { pageCursor.Set(value); }
@@ -118,8 +118,8 @@ namespace CloudStorage {
 
 		/// <summary>The per-request flags are cleared with the request state.</summary>
 		protected internal override void ResetRequestState() {
-			uploadStarted = false;
-			uploadFinished = false;
+			omitAuthorization = false;
+			omitContentType = false;
 			rawRequest = false;
 			base.ResetRequestState();
 		}

@@ -97,10 +97,10 @@ namespace CloudStorage
 				eh();
 				requestContext.J();
 				// dwv is set again before each call, so both requests run with it true.
-				omitRequestBody = true;
+				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_current_account", 2, "");
 				await LoadAccountInfoAsync(requestContext);
-				omitRequestBody = true;
+				skipContentType = true;
 				await SendCommandAsync("https://api.dropboxapi.com/2/users/get_space_usage", 2, "");
 				await LoadSpaceAllocationAsync(requestContext);
 			}

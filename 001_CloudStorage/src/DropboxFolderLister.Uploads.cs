@@ -126,7 +126,7 @@ namespace CloudStorage
 							offsetBuilder.Set(po());
 							Ql("");
 						}
-						if (omitRequestBody) {
+						if (skipContentType) {
 							tagBuilder.Set(GetRequestContentType());
 							SetRequestContentType("");
 						}

@@ -590,7 +590,7 @@ namespace CloudStorage {
             this.fromRequest = new TextBuffer2();
             this.toRequest = new TextBuffer2();
             this.owner.ValidatePath("FromResource", this.fromPath, true, false, true, false, false, this.fromRequest);
-            this.owner.ValidatePath("ToResourcePath", this.toPath, true, true, this.owner.includeDeleted, false, false, this.toRequest);
+            this.owner.ValidatePath("ToResourcePath", this.toPath, true, true, this.owner.renameIfExists, false, false, this.toRequest);
             pending = this.owner.SendRequestAsync(this.fromRequest.GetText(), this.toRequest.GetText(), true).GetAwaiter();
             if (!pending.IsCompleted)
             {
@@ -720,7 +720,7 @@ namespace CloudStorage {
           case 3:
             // With autorename true, Dropbox picks a free name on conflict instead of failing. The
             // flag comes from includeDeleted.
-            return owner.WriteJsonBooleanAsync("autorename", this.owner.includeDeleted);
+            return owner.WriteJsonBooleanAsync("autorename", this.owner.renameIfExists);
           case 4:
             return this.owner.JsonBody.EndObjectAsync();
           default:

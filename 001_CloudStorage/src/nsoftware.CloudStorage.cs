@@ -12,7 +12,7 @@ namespace CloudStorage {
         private int maxResults;
         private int maxRevisionResults;
         private int maxSearchResults;
-        private bool includeDeleted;
+        private bool renameIfExists;
         private bool includeExplicitShared;
         private bool includePropertyGroups;
         private bool deleteEnabled;
@@ -40,8 +40,8 @@ namespace CloudStorage {
         private TextBuffer2 lastResponse = new TextBuffer2();
         private TextBuffer2 destinationPath = new TextBuffer2();
         private OAuthAuthorizer oauthFlow;
-        private bool uploadStarted;
-        private bool uploadFinished;
+        private bool omitAuthorization;
+        private bool omitContentType;
         private bool rawRequest;
         private int selectedIndex;
         private IDropboxListing listener = null;
@@ -60,8 +60,8 @@ namespace CloudStorage {
             legacyMode = false;
             createLinkVisibility = 0;
             downloadType = 0;
-            uploadStarted = false;
-            uploadFinished = false;
+            omitAuthorization = false;
+            omitContentType = false;
             rawRequest = false;
             this.includeMediaInfo = false;
             // Unlike the other include flags, this one defaults to true.
@@ -73,7 +73,7 @@ namespace CloudStorage {
             this.maxResults = -1;
             maxRevisionResults = -1;
             maxSearchResults = -1;
-            includeDeleted = false;
+            renameIfExists = false;
             includeExplicitShared = false;
             includePropertyGroups = false;
             deleteEnabled = false;
@@ -658,8 +658,8 @@ namespace CloudStorage {
         protected internal override void ResetTransferState() {
             // Clears the per-transfer flags before the base reset. rawRequest matters most here,
             // since while it stays set BuildRequestUrl skips all query handling.
-            uploadStarted = false;
-            uploadFinished = false;
+            omitAuthorization = false;
+            omitContentType = false;
             rawRequest = false;
             base.ResetTransferState();
         }
