@@ -502,7 +502,7 @@ internal partial class BlobContainerClient : XmlResponseBase, IStorageComponent,
   /// without one is joined to the previous header with a space, and lines before the first header
   /// are dropped.
   /// </summary>
-  private void ParseResponseHeaders()
+  private void BuildRequestHeaders()
   {
     TextBuffer2 line = new TextBuffer2();
     this.AddRequestHeader("x-ms-version", apiVersion.GetText());

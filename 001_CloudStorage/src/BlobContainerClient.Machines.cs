@@ -175,8 +175,8 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blockId;
-      public string blockData;
+      public string blobName;
+      public string id;
       public TextBuffer2 blockList;
       public ByteBuffer2 source;
       public BlobContainerClient owner;
@@ -189,15 +189,15 @@ namespace CloudStorage {
         try {
           if (state < 0) {
             requestContext = new TextBuffer2();
-            owner.U(owner.clw.GetText(), blockId, requestContext);
+            owner.U(owner.clw.GetText(), blobName, requestContext);
             owner.AddHeader("comp", "block");
             blockList.Clear();
             // When cmc is set the block id is written through the charset conversion of W instead
             // of copied as text.
             if (owner.cmc) {
-              blockList.Z(blockData, owner.GetLength(blockData));
+              blockList.Z(id, owner.GetLength(id));
             } else {
-              blockList.Set(blockData);
+              blockList.Set(id);
             }
             owner.AddHeader("blockid", blockList.GetText());
             // The lease header is added only when a lease id is held.
@@ -216,7 +216,7 @@ namespace CloudStorage {
           if (state < 2) {
             TakeResult();
             committing = owner.clr;
-            if (committing && Suspend(owner.f(blockData, 1), 2)) return;
+            if (committing && Suspend(owner.f(id, 1), 2)) return;
           }
           if (committing) {
             TakeResult();
@@ -264,7 +264,7 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blobName;
+      public string url;
       public bool forceWrite;
       public BlobContainerClient owner;
       // Awaiters.
@@ -311,13 +311,13 @@ namespace CloudStorage {
               // When CanSkipUploadAsync reports true the data is sent as a chunk; otherwise an
               // empty command is sent with the length recorded first.
               if (hasContent) {
-                if (Suspend(owner.SendChunkAsync(blobName, 5, owner.cls.GetBytes(), owner.cls.GetLength(), false), 2)) {
+                if (Suspend(owner.SendChunkAsync(url, 5, owner.cls.GetBytes(), owner.cls.GetLength(), false), 2)) {
                   suspended = true;
                   return;
                 }
               } else {
                 owner.cna.n(length);
-                if (Suspend(owner.SendCommandAsync(blobName, 5, ""), 3)) {
+                if (Suspend(owner.SendCommandAsync(url, 5, ""), 3)) {
                   suspended = true;
                   return;
                 }
@@ -575,11 +575,11 @@ namespace CloudStorage {
       // Externals.
       public int State;
       public AsyncTaskMethodBuilder Builder;
-      public string blobName;
-      public int partNumber;
+      public string url;
+      public int method;
       public byte[] buffer;
       public int bufferLength;
-      public bool isFinal;
+      public bool readBody;
       public BlobContainerClient owner;
       // Awaiters.
       private TaskAwaiter pendingAwaiter;
@@ -607,16 +607,16 @@ namespace CloudStorage {
             if (state != 1) {
               requestContext = new TextBuffer2();
               owner.pv(false);
-              owner.z(blobName, requestContext);
+              owner.z(url, requestContext);
               owner.fj();
               if (bufferLength > 0) {
                 owner.cna.n(bufferLength);
               }
-              owner.fC(partNumber, requestContext.GetText());
+              owner.fC(method, requestContext.GetText());
               owner.fd();
               owner.pZ(requestContext.GetText());
               owner.x(buffer, 0, bufferLength);
-              if (Suspend(owner.SendWithRetryAsync(partNumber, isFinal), 1)) {
+              if (Suspend(owner.SendWithRetryAsync(method, readBody), 1)) {
                 suspended = true;
                 return;
               }

@@ -75,7 +75,7 @@ namespace CloudStorage {
     private void fO() { LoadPageRanges(); }
     private void pv(bool skipExisting) { SendParameters(skipExisting); }
     private void z(string url, TextBuffer2 result) { BuildQueryString(url, result); }
-    private void fj() { ParseResponseHeaders(); }
+    private void fj() { BuildRequestHeaders(); }
     private void fC(int method, string url) { SignAndSend(method, url); }
     private void fd() { WriteMetadataHeaders(); }
     private void pZ(string url) { base.SetTargetUrl(url); }
@@ -105,10 +105,10 @@ namespace CloudStorage {
     }
 
     /// <summary>Uploads the blob data or the local file to a URL in one request (FileUploadMachine).</summary>
-    private Task D(string blobName, bool forceWrite) {
+    private Task D(string url, bool forceWrite) {
       FileUploadMachine machine = new FileUploadMachine();
       machine.owner = this;
-      machine.blobName = blobName;
+      machine.url = url;
       machine.forceWrite = forceWrite;
       machine.Builder = AsyncTaskMethodBuilder.Create();
       machine.State = -1;
@@ -120,8 +120,8 @@ namespace CloudStorage {
     private Task q(string blobName, string blockId, TextBuffer2 blockList, ByteBuffer2 source) {
       BlockListCommitMachine machine = new BlockListCommitMachine();
       machine.owner = this;
-      machine.blockId = blobName;
-      machine.blockData = blockId;
+      machine.blobName = blobName;
+      machine.id = blockId;
       machine.blockList = blockList;
       machine.source = source;
       machine.Builder = AsyncTaskMethodBuilder.Create();
@@ -133,11 +133,11 @@ namespace CloudStorage {
     protected internal override Task SendChunkAsync(string url, int method, byte[] data, int length, bool readBody) {
       BlockWriteMachine machine = new BlockWriteMachine();
       machine.owner = this;
-      machine.blobName = url;
-      machine.partNumber = method;
+      machine.url = url;
+      machine.method = method;
       machine.buffer = data;
       machine.bufferLength = length;
-      machine.isFinal = readBody;
+      machine.readBody = readBody;
       machine.Builder = AsyncTaskMethodBuilder.Create();
       machine.State = -1;
       return Run(machine, ref machine.Builder);
