@@ -36,8 +36,8 @@ base.SetAuthorizationValue(value);
  AdditionalHeaders.Clear();
  int queryIndex;
  if (operation == 8) {
-  if (this.GetLength(primaryItemId.GetText()) != 0) {
-   url.Set(primaryItemId.GetText());
+  if (this.GetLength(resumeUrl.GetText()) != 0) {
+   url.Set(resumeUrl.GetText());
   }
   else {
    url.Set(fallbackItemId.GetText());
@@ -130,7 +130,7 @@ AddHeader("overwrite", this.Overwrite ? "true" : "false");
    case 10:
    case 29:
      url.Append("/Shares");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 13:
      url.Append("/Shares([LINKID])");
@@ -205,11 +205,11 @@ AddHeaderIfValue("type", userListType.GetText());
      break;
    case 30:
      url.Append("/Shares/Send");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 31:
      url.Append("/Shares/Request");
-     AddHeader("notify", shareSettings.o() ? "true" : "false");
+     AddHeader("notify", createLinkOptions.o() ? "true" : "false");
      break;
    case 33:
      url.Append("/Items([ITEMID])/BulkDelete");

@@ -35,7 +35,7 @@ namespace CloudStorage {
     private ByteBuffer2 uploadData { get { return bodyBuffer; } }
     private OAuthAuthorizer authorizer { get { return oauthHelper; } }
     private ContactFieldSink contact { get { return requestOptions; } }
-    private PermissionOptionsData newPermission { get { return sessionInfo; } }
+    private PermissionOptionsData newPermission { get { return createPermissionOptions; } }
     /// <summary>A resumable (chunked) upload is sent as a streamed one.</summary>
     private bool streamedUpload { get { return AutoCloseFlag; } }
     private TextBuffer2 localFile { get { return new TextBuffer2(GetLocalFile()); } }

@@ -48,7 +48,7 @@ namespace CloudStorage
                     if (shareBody.Size() > 0) SetRequestBody(shareBody.GetBytes());
                     break;
                 case 10:
-                    link = shareSettings;
+                    link = createLinkOptions;
                     // Cases 10, 29, 30 and 31 differ only in the two leading arguments passed to
                     // BuildShareBody with shareSettings.
                     BuildShareBody(0, false, link);
@@ -136,17 +136,17 @@ namespace CloudStorage
                     SetRequestBody(textEncoder.Encode(body.Value()));
                     break;
                 case 29:
-                    link = shareSettings;
+                    link = createLinkOptions;
                     BuildShareBody(1, false, link);
                     if (shareBody.Size() > 0) SetRequestBody(shareBody.GetBytes());
                     break;
                 case 30:
-                    link = shareSettings;
+                    link = createLinkOptions;
                     BuildShareBody(0, true, link);
                     if (shareBody.Size() > 0) SetRequestBody(shareBody.GetBytes());
                     break;
                 case 31:
-                    link = shareSettings;
+                    link = createLinkOptions;
                     BuildShareBody(1, true, link);
                     if (shareBody.Size() > 0) SetRequestBody(shareBody.GetBytes());
                     break;

@@ -15,7 +15,7 @@ namespace CloudStorage
 			TextBuffer2 urlBuffer=new TextBuffer2();
 			TextBuffer2 methodBuffer=new TextBuffer2();
 			// Runs only while baseUrl.W() is 0, and v(false) is awaited first when I() is false.
-			if (oauthHelper.x() && baseUrl.Length()==0) {
+			if (oauthHelper.x() && authorizationText.Length()==0) {
 				if (!oauthHelper.I()) {
 					await oauthHelper.v(false);
 				}
@@ -49,7 +49,7 @@ namespace CloudStorage
 					await ReadToBufferAsync("/json/ChunkUri",fallbackItemId);
 					// With streamedUpload set, the same ChunkUri is also stored in primaryItemId.
 					if (streamedUpload) {
-						await ReadToBufferAsync("/json/ChunkUri",primaryItemId);
+						await ReadToBufferAsync("/json/ChunkUri",resumeUrl);
 					}
 					break;
 				case 8:

@@ -4,8 +4,8 @@ namespace CloudStorage
 {
 	internal partial class ItemSyncClient : ClientBase, IItemOperations, ICertificateHolder, ICloudClient
 	{
-		private LinkOptionsData shareSettings;
-		private PermissionOptionsData sessionInfo;
+		private LinkOptionsData createLinkOptions;
+		private PermissionOptionsData createPermissionOptions;
 		private bool notifyOnPermission;
 		private bool deletePermanently;
 		private bool deleteUserCompletely;
@@ -29,11 +29,11 @@ namespace CloudStorage
 		private TextBuffer2 permissionMessage;
 		private ByteBuffer2 bodyBuffer;
 		private TextBuffer2 userListType;
-		private TextBuffer2 primaryItemId;
+		private TextBuffer2 resumeUrl;
 		private TextBuffer2 subdomain;
 		private ByteBuffer2 shareBody;
 		private ByteBuffer2 chunkData;
-		private TextBuffer2 baseUrl;
+		private TextBuffer2 authorizationText;
 		private TextBuffer2 fallbackItemId;
 		private TextBuffer2 userFirstName;
 		private TextBuffer2 emailAddress;
@@ -63,8 +63,8 @@ namespace CloudStorage
 		public ItemSyncClient(object aa, object ab)
 			: base(aa, ab)
 		{
-			shareSettings = new LinkOptionsData();
-			sessionInfo = new PermissionOptionsData();
+			createLinkOptions = new LinkOptionsData();
+			createPermissionOptions = new PermissionOptionsData();
 			extraParams = new ObjectList2();
 			shareItems = new ObjectList2();
 			shareLinks = new ObjectList2();
@@ -73,11 +73,11 @@ namespace CloudStorage
 			permissionMessage = new TextBuffer2();
 			bodyBuffer = new ByteBuffer2();
 			userListType = new TextBuffer2();
-			primaryItemId = new TextBuffer2();
+			resumeUrl = new TextBuffer2();
 			subdomain = new TextBuffer2();
 			shareBody = new ByteBuffer2();
 			chunkData = new ByteBuffer2();
-			baseUrl = new TextBuffer2();
+			authorizationText = new TextBuffer2();
 			fallbackItemId = new TextBuffer2();
 			userFirstName = new TextBuffer2();
 			emailAddress = new TextBuffer2();
@@ -132,16 +132,16 @@ namespace CloudStorage
 			fileSize = 0L;
 			SetRedirectLimit(1);
 			this.SetRequestContentType("application/json");
-			shareSettings.Clear();
+			createLinkOptions.Clear();
 			permissionMessage.Clear();
-			sessionInfo.Clear();
+			createPermissionOptions.Clear();
 			requestOptions.Clear();
 			subdomain.Clear();
 			shareItems.Clear();
 			shareLinks.Clear();
 			userListType.Clear();
 			permissionList.Clear();
-			primaryItemId.Clear();
+			resumeUrl.Clear();
 			users.Clear();
 			userFirstName.Clear();
 			emailAddress.Clear();
@@ -168,28 +168,28 @@ namespace CloudStorage
 			searchQuery.Clear();
 			customPath.Clear();
 			newFolderName.Clear();
-			baseUrl.Clear();
+			authorizationText.Clear();
 			// The authorize endpoint is set again here, so a reset restores the same endpoint the
 			// constructor set.
 			oauthHelper.g("https://secure.sharefile.com/oauth/authorize", "", "");
 			itemIds.Clear();
 			emails.Clear();
 		}
-		public LinkOptionsData GetAccountInfo()
+		public LinkOptionsData GetCreateLinkOptions()
 		{
-			return shareSettings;
+			return createLinkOptions;
 		}
-		public void SetAccountInfo(LinkOptionsData aa)
+		public void SetCreateLinkOptions(LinkOptionsData aa)
 		{
-			shareSettings = aa;
+			createLinkOptions = aa;
 		}
-		public PermissionOptionsData GetSessionInfo()
+		public PermissionOptionsData GetCreatePermissionOptions()
 		{
-			return sessionInfo;
+			return createPermissionOptions;
 		}
-		public void SetSessionInfo(PermissionOptionsData aa)
+		public void SetCreatePermissionOptions(PermissionOptionsData aa)
 		{
-			sessionInfo = aa;
+			createPermissionOptions = aa;
 		}
 		public string GetAccountSubdomain()
 		{
@@ -199,49 +199,49 @@ namespace CloudStorage
 		{
 			subdomain.Set(aa);
 		}
-		public void SetBaseUrl(string aa)
+		public void SetAuthorizationText(string aa)
 		{
 			// SetAuthorizationValue receives the buffer after T() has run, not the raw argument. GetBaseUrl returns
 			// that same processed value.
-			baseUrl.Set(aa);
-			baseUrl.UrlDecode();
-			SetAuthorizationValue(baseUrl.GetText());
+			authorizationText.Set(aa);
+			authorizationText.UrlDecode();
+			SetAuthorizationValue(authorizationText.GetText());
 		}
-		public string GetBaseUrl()
+		public string GetAuthorizationText()
 		{
-			return baseUrl.GetText();
+			return authorizationText.GetText();
 		}
-		public ObjectList2 GetShareItems()
+		public ObjectList2 GetItems()
 		{
 			return shareItems;
 		}
-		public ObjectList2 GetEntityList()
+		public ObjectList2 GetLinks()
 		{
 			return shareLinks;
 		}
-		public ObjectList2 GetLinkList()
+		public ObjectList2 GetPermissions()
 		{
 			return permissionList;
 		}
-		public ObjectList2 GetNoteList()
+		public ObjectList2 GetUsers()
 		{
 			return users;
 		}
 		/// <summary>
 		/// This list is never cleared by ResetState, so its contents survive a reset.
 		/// </summary>
-		public ObjectList2 GetItemList()
+		public ObjectList2 GetQueryParams()
 		{
 			return extraParams;
 		}
-		public string GetAuthorizeUrl()
+		public string GetResumeUrl()
 		{
 			// The value is held in primaryItemId, which status 7 and ResetState both clear.
-			return primaryItemId.GetText();
+			return resumeUrl.GetText();
 		}
-		public void SetAuthorizeUrl(string aa)
+		public void SetResumeUrl(string aa)
 		{
-			primaryItemId.Set(aa);
+			resumeUrl.Set(aa);
 		}
 		public int GetRetryCount()
 		{
@@ -264,15 +264,15 @@ namespace CloudStorage
 				throw new ApiException(202, "Invalid values.");
 			maxResults = aa;
 		}
-		public byte[] GetUploadBuffer()
+		public byte[] GetItemData()
 		{
 			return bodyBuffer.GetBytes();
 		}
-		public void SetUploadBuffer(byte[] aa)
+		public void SetItemData(byte[] aa)
 		{
 			bodyBuffer.Load(aa);
 		}
-		public OAuthConfig GetConnectionInfo()
+		public OAuthConfig GetOAuth()
 		{
 			return oauthHelper.H();
 		}
@@ -366,7 +366,7 @@ namespace CloudStorage
 				return;
 			case 7:
 				fallbackItemId.Clear();
-				primaryItemId.Clear();
+				resumeUrl.Clear();
 				return;
 			case 9:
 				bodyBuffer.Reset();

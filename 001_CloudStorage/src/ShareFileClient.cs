@@ -23,26 +23,26 @@ namespace CloudStorage {
     public string q() { return GetAccountSubdomain(); }
     public void C(string value) { SetAccountSubdomain(value); }
     /// <summary>Authorization.</summary>
-    public new string e() { return GetBaseUrl(); }
-    public new void q(string value) { SetBaseUrl(value); }
+    public new string e() { return GetAuthorizationText(); }
+    public new void q(string value) { SetAuthorizationText(value); }
     /// <summary>ResumeURL (the upload's chunk address).</summary>
-    public string r() { return GetAuthorizeUrl(); }
-    public new void e(string value) { SetAuthorizeUrl(value); }
+    public string r() { return GetResumeUrl(); }
+    public new void e(string value) { SetResumeUrl(value); }
     /// <summary>CreateLinkOptions, CreatePermissionOptions.</summary>
-    public new LinkOptionsData p() { return GetAccountInfo(); }
-    public void J(LinkOptionsData value) { SetAccountInfo(value ?? new LinkOptionsData()); }
-    public new PermissionOptionsData C() { return GetSessionInfo(); }
-    public void p(PermissionOptionsData value) { SetSessionInfo(value ?? new PermissionOptionsData()); }
+    public new LinkOptionsData p() { return GetCreateLinkOptions(); }
+    public void J(LinkOptionsData value) { SetCreateLinkOptions(value ?? new LinkOptionsData()); }
+    public new PermissionOptionsData C() { return GetCreatePermissionOptions(); }
+    public void p(PermissionOptionsData value) { SetCreatePermissionOptions(value ?? new PermissionOptionsData()); }
     /// <summary>ItemData (the upload data, or what a download got).</summary>
-    public new byte[] Z() { return GetUploadBuffer(); }
-    public void I(byte[] value) { SetUploadBuffer(value); }
+    public new byte[] Z() { return GetItemData(); }
+    public void I(byte[] value) { SetItemData(value); }
     /// <summary>Items, Links, Permissions, QueryParams.</summary>
-    public new ObjectList2 W() { return GetShareItems(); }
-    public new ObjectList2 U() { return GetEntityList(); }
-    public new ObjectList2 I() { return GetLinkList(); }
-    public ObjectList2 K() { return GetItemList(); }
+    public new ObjectList2 W() { return GetItems(); }
+    public new ObjectList2 U() { return GetLinks(); }
+    public new ObjectList2 I() { return GetPermissions(); }
+    public ObjectList2 K() { return GetQueryParams(); }
     /// <summary>OAuth, Proxy.</summary>
-    public OAuthConfig pJ() { return GetConnectionInfo(); }
+    public OAuthConfig pJ() { return GetOAuth(); }
     public new ProxyData eo() { return GetProxyInfo(); }
     public void LT(ProxyData value) { SetProxyInfo(value); }
   }
