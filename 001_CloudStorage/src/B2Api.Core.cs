@@ -173,11 +173,11 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("ClientModifiedTime")) {
         if (request.IsQuery()) {
-          return sessionHeaders.GetText();
+          return clientModifiedTime.GetText();
         }
 
         else {
-          sessionHeaders.Set(request.GetValue());
+          clientModifiedTime.Set(request.GetValue());
           return "";
         }
       }
@@ -208,18 +208,18 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("IfRevision")) {
         if (request.IsQuery()) {
-          return responseBody.GetText();
+          return ifRevision.GetText();
         }
-        responseBody.Set(request.GetValue());
+        ifRevision.Set(request.GetValue());
         return "";
       }
 
       if (request.Matches("ListWithMetadata")) {
         if (request.IsQuery()) {
           // Boolean settings read back as "True" or "False".
-          return isFinished == true ? "True" : "False" ;
+          return listWithMetadata == true ? "True" : "False" ;
         }
-        isFinished = request.GetBool();
+        listWithMetadata = request.GetBool();
         return "";
       }
 
@@ -257,9 +257,9 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
 
       if (request.Matches("SendMetadataOnCopy")) {
         if (request.IsQuery()) {
-          return isDirty == true ? "True" : "False" ;
+          return sendMetadataOnCopy == true ? "True" : "False" ;
         }
-        isDirty = request.GetBool();
+        sendMetadataOnCopy = request.GetBool();
         return "";
       }
 
@@ -280,12 +280,12 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     private async Task AuthorizeAsync()
     {
       // Both values must be present before any request state is changed.
-      jy(bucketName.GetText(), "The ApplicationKeyId property must be set before calling this method.");
-      jy(bucketId.GetText(), "The ApplicationKey property must be set before calling this method.");
+      jy(applicationKeyId.GetText(), "The ApplicationKeyId property must be set before calling this method.");
+      jy(applicationKey.GetText(), "The ApplicationKey property must be set before calling this method.");
       SelectAuthScheme(0);
 
-      base.SetUser(bucketName.GetText());
-      base.@in(bucketId.GetText());
+      base.SetUser(applicationKeyId.GetText());
+      base.@in(applicationKey.GetText());
       authStage = -1;
       await T("https://api.backblazeb2.com/b2api/v2/b2_authorize_account", 1, "");
       await FlushBuffersAsync();
@@ -379,7 +379,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       FileInfoEntry2 fileEntry = new FileInfoEntry2();
       fileEntry.J(name);
       fileEntry.p(value);
-      pendingParts.Add(fileEntry);
+      fileInfoFields.Add(fileEntry);
     }
 
     private async Task AddRequestHeaderAsync(string name, string value)

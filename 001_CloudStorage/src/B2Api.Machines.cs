@@ -1398,7 +1398,7 @@ namespace CloudStorage {
 				c.accountState.SetAccountId(c.Text("/json/accountId"));
 				c.accountState.SetAllowedBucketId(c.Text("/json/allowed/bucketId"));
 				c.accountState.SetRecommendedPartSize(c.Number("/json/recommendedPartSize"));
-				c.lastError.Set(c.Text("/json/authorizationToken"));
+				c.authorizationToken.Set(c.Text("/json/authorizationToken"));
 				c.apiUrl.Set(c.Text("/json/apiUrl"));
 				c.downloadUrl.Set(c.Text("/json/downloadUrl"));
 				c.authStage = 0;

@@ -32,21 +32,21 @@ namespace CloudStorage {
 		private TextBuffer2 cwn { get { return downloadAuthToken; } }
 		private TextBuffer2 cwo { get { return downloadUrl; } }
 		private TextView bucketUrl_ { get { return new TextView(downloadUrl); } }
-		private TextBuffer2 cxf { get { return lastError; } }
-		private TextView authorizationToken_ { get { return new TextView(lastError); } }
-		private TextBuffer2 cwk { get { return bucketName; } }
-		private TextBuffer2 cwj { get { return bucketId; } }
+		private TextBuffer2 cxf { get { return authorizationToken; } }
+		private TextView authorizationToken_ { get { return new TextView(authorizationToken); } }
+		private TextBuffer2 cwk { get { return applicationKeyId; } }
+		private TextBuffer2 cwj { get { return applicationKey; } }
 		private TextBuffer2 cwl { get { return contentType; } }
 		private TextView contentType_ { get { return new TextView(contentType); } }
-		private bool cwx { get { return isDirty; } }
-		private new TextBuffer2 s { get { return sessionHeaders; } }
-		private TextView srcLastModified_ { get { return new TextView(sessionHeaders); } }
-		private ObjectList2 cwf { get { return pendingParts; } }
-		private ObjectList2 nonCoreFields_ { get { return pendingParts; } }
-		private ObjectList2 cwd { get { return GetHeaders(); } }
+		private bool cwx { get { return sendMetadataOnCopy; } }
+		private new TextBuffer2 s { get { return clientModifiedTime; } }
+		private TextView srcLastModified_ { get { return new TextView(clientModifiedTime); } }
+		private ObjectList2 cwf { get { return fileInfoFields; } }
+		private ObjectList2 nonCoreFields_ { get { return fileInfoFields; } }
+		private ObjectList2 cwd { get { return GetBuckets(); } }
 		private ObjectList2 cwe { get { return files; } }
 		private ObjectList2 fileVersionObjects_ { get { return files; } }
-		private ObjectList2 cwc { get { return this.metadata; } }
+		private ObjectList2 cwc { get { return this.appKeys; } }
 		private new ObjectList2 E { get { return partList; } }
 		private TextBuffer2 cwi { get { return keyCursor; } }
 		private TextBuffer2 cwv { get { return partCursor; } }
@@ -54,8 +54,8 @@ namespace CloudStorage {
 		private int cwu { get { return maxPartResults; } }
 		private int maxFileCount_ { get { return this.maxResults; } }
 		private bool iby { get { return AccumulatePages; } }
-		private bool cws { get { return isFinished; } }
-		private TextBuffer2 cwr { get { return responseBody; } }
+		private bool cws { get { return listWithMetadata; } }
+		private TextBuffer2 cwr { get { return ifRevision; } }
 		private bool icq { get { return isCancelled; } set { isCancelled = value; } }
 		private TextBuffer2 ics { get { return scratch; } }
 		private ObjectList2 icp { get { return AdditionalHeaders; } }

@@ -43,7 +43,7 @@ namespace CloudStorage
             {
                 if (authStage == 0)
                 {
-                    SetAuthorizationValue(lastError.GetText());
+                    SetAuthorizationValue(authorizationToken.GetText());
                 }
                 BuildRequestUrl(fileName, response);
                 ParseHeaders();
@@ -100,7 +100,7 @@ namespace CloudStorage
                 switch (authState)
                 {
                 case 0:
-                    lastError.Clear();
+                    authorizationToken.Clear();
                     break;
                 case 1:
                     errorCode = 701;

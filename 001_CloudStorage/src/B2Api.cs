@@ -6,13 +6,13 @@ namespace CloudStorage {
 internal partial class B2Api : 
 ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private AccountState accountState = new AccountState();
-	private ObjectList2 headers = new ObjectList2();
+	private ObjectList2 buckets = new ObjectList2();
 	private TextBuffer2 apiUrl = new TextBuffer2();
 	private TextBuffer2 sessionToken = new TextBuffer2();
-	private TextBuffer2 bucketId = new TextBuffer2();
-	private TextBuffer2 bucketName = new TextBuffer2();
+	private TextBuffer2 applicationKey = new TextBuffer2();
+	private TextBuffer2 applicationKeyId = new TextBuffer2();
 	private ObjectList2 files = new ObjectList2();
-	private TextBuffer2 sessionHeaders = new TextBuffer2();
+	private TextBuffer2 clientModifiedTime = new TextBuffer2();
 	private TextBuffer2 uploadUrl = new TextBuffer2();
 	private TextBuffer2 uploadAuthToken = new TextBuffer2();
 	private TextBuffer2 auxiliaryValue = new TextBuffer2();
@@ -20,10 +20,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private ByteBuffer2 bufferedData = new ByteBuffer2();
 	private TextBuffer2 fileName = new TextBuffer2();
 	private ObjectList2 partList = new ObjectList2();
-	private TextBuffer2 responseBody = new TextBuffer2();
-	private ObjectList2 pendingParts = new ObjectList2();
+	private TextBuffer2 ifRevision = new TextBuffer2();
+	private ObjectList2 fileInfoFields = new ObjectList2();
 	private TextBuffer2 fileId = new TextBuffer2();
-	private ObjectList2 metadata = new ObjectList2();
+	private ObjectList2 appKeys = new ObjectList2();
 	private TextBuffer2 contentType = new TextBuffer2();
 	private ObjectList2 headers2 = new ObjectList2();
 	private TextBuffer2 remoteFileId = new TextBuffer2();
@@ -31,7 +31,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private TextBuffer2 resumableFileName = new TextBuffer2();
 	private TextBuffer2 resumableUploadId = new TextBuffer2();
 	private TextBuffer2 resumableUploadHash = new TextBuffer2();
-	private bool isFinished;
+	private bool listWithMetadata;
 	/// <summary>
 	/// Here and in the next two fields, -1 is the value Reset gives. The setters accept -1 next to
 	/// their positive ranges.
@@ -39,7 +39,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private int maxAppKeyResults;
 	private int maxPartResults;
 	private int maxResults;
-	private bool isDirty;
+	private bool sendMetadataOnCopy;
 	/// <summary>
 	/// Holds -1 after Reset; SetSimpleUploadLimit refuses anything lower.
 	/// </summary>
@@ -54,7 +54,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// stays null.
 	/// </summary>
 	private IUploadSource listener = null;
-	private TextBuffer2 lastError = new TextBuffer2();
+	private TextBuffer2 authorizationToken = new TextBuffer2();
 	private int authStage;
 	/// <summary>
 	/// Raised by the bucket id and bucket name setters when an already stored value changes. Only
@@ -81,28 +81,28 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		authStage = 0;
 		FragmentBufferSize = -1;
 		currentStep = -1;
-		isFinished = false;
+		listWithMetadata = false;
 		maxAppKeyResults = -1;
 		maxPartResults = -1;
 		this.maxResults = -1;
 		resumablePartNumber = 0;
 		// Resume stays off after every Reset until a caller turns it on.
 		DisableResume = true;
-		isDirty = false;
+		sendMetadataOnCopy = false;
 		simpleUploadLimit = -1L;
 		isCancelled = false;
 		accountState.v();
 		apiUrl.Clear();
 		sessionToken.Clear();
-		headers.Clear();
-		bucketId.Clear();
-		bucketName.Clear();
-		lastError.Clear();
+		buckets.Clear();
+		applicationKey.Clear();
+		applicationKeyId.Clear();
+		authorizationToken.Clear();
 		resumableFileName.Clear();
 		resumableUploadId.Clear();
 		resumableUploadHash.Clear();
 		files.Clear();
-		sessionHeaders.Clear();
+		clientModifiedTime.Clear();
 		uploadUrl.Clear();
 		uploadAuthToken.Clear();
 		auxiliaryValue.Clear();
@@ -110,10 +110,10 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		bufferedData.Reset();
 		fileName.Clear();
 		partList.Clear();
-		responseBody.Clear();
-		pendingParts.Clear();
+		ifRevision.Clear();
+		fileInfoFields.Clear();
 		fileId.Clear();
-		this.metadata.Clear();
+		this.appKeys.Clear();
 		contentType.Clear();
 		headers2.Clear();
 		remoteFileId.Clear();
@@ -128,26 +128,26 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetSessionToken(String value) {
 		sessionToken.Set(value);
 	}
-	public ObjectList2 GetHeaders() {
-		return headers;
+	public ObjectList2 GetBuckets() {
+		return buckets;
 	}
-	public String GetBucketId() {
-		return bucketId.GetText();
+	public String GetApplicationKey() {
+		return applicationKey.GetText();
 	}
-	public void SetBucketId(String value) {
+	public void SetApplicationKey(String value) {
 		// The comparison runs against the stored id before it is overwritten. Once raised,
 		// isInconsistent stays true until Reset, the only place in this class that lowers it.
-		if (bucketId.Length() > 0 && !bucketId.EqualsIgnoreCase(value)) isInconsistent = true;
-		bucketId.Set(value);
+		if (applicationKey.Length() > 0 && !applicationKey.EqualsIgnoreCase(value)) isInconsistent = true;
+		applicationKey.Set(value);
 	}
-	public String GetBucketName() {
-		return bucketName.GetText();
+	public String GetApplicationKeyId() {
+		return applicationKeyId.GetText();
 	}
-	public void SetBucketName(String value) {
+	public void SetApplicationKeyId(String value) {
 		// Same rule as SetBucketId, applied to the bucket name. Both setters share the one
 		// isInconsistent flag.
-		if (bucketName.Length() > 0 && !bucketName.EqualsIgnoreCase(value)) isInconsistent = true;
-		bucketName.Set(value);
+		if (applicationKeyId.Length() > 0 && !applicationKeyId.EqualsIgnoreCase(value)) isInconsistent = true;
+		applicationKeyId.Set(value);
 	}
 	public ObjectList2 GetFiles() {
 		return files;
@@ -213,8 +213,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		if (!(value == -1 || value >= 1) || value > 10000) throw new ApiException(202, "Valid values for MaxResults are -1 or 1-10000 (inclusive).");
 		this.maxResults = value;
 	}
-	public ObjectList2 GetPendingParts() {
-		return pendingParts;
+	public ObjectList2 GetFileInfoFields() {
+		return fileInfoFields;
 	}
 	public String GetRemoteFileId() {
 		return remoteFileId.GetText();
@@ -228,8 +228,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	public void SetFileId(String value) {
 		fileId.Set(value);
 	}
-	public ObjectList2 GetFileSizes() {
-		return this.metadata;
+	public ObjectList2 GetAppKeys() {
+		return this.appKeys;
 	}
 	public String GetContentType() {
 		return contentType.GetText();

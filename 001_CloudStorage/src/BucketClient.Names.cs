@@ -9,7 +9,7 @@ namespace CloudStorage {
 	/// whether a file is there (F).
 	/// </summary>
 	internal sealed partial class BucketClient {
-		private ObjectList2 l() { return GetHeaders(); }
+		private ObjectList2 l() { return GetBuckets(); }
 		private Task pV() { return UpdateBucketAsync(); }
 		private Task r(string bucketId, string fileName) { return GetFileInfoAsync(bucketId, fileName); }
 		private new Task p(string bucketName, string fileName) { return CopyFileAsync(bucketName, fileName); }

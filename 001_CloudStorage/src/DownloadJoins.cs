@@ -13,7 +13,7 @@ namespace CloudStorage {
 	}
 
 	internal partial class B2Api {
-		public void SetContainer(string value) { SetBucketName(value); }
-		public Task DownloadFileAsync(string fileName) { return DownloadFileByName(GetBucketName(), fileName); }
+		public void SetContainer(string value) { SetApplicationKeyId(value); }
+		public Task DownloadFileAsync(string fileName) { return DownloadFileByName(GetApplicationKeyId(), fileName); }
 	}
 }
