@@ -29,7 +29,7 @@ return base.ExecuteBaseAsync();
  private Task<string> GetBaseValueAsync(CommandRequest request) {
 return base.ExecuteBaseRequestAsync(request);
  }
- private void StoreBaseValue(string value) {
+ private void ApplyAuthorization(string value) {
 base.SetAuthorizationValue(value);
  }
  private void BuildUrl(int operation, TextBuffer2 url) {
@@ -579,7 +579,7 @@ AddHeaderIfValue("type", userListType.GetText());
   await authorizer.v(true);
   ExtraBuffer.Set(authorizer.M());
   ExtraBuffer.UrlDecode();
-  StoreBaseValue(ExtraBuffer.GetText());
+  ApplyAuthorization(ExtraBuffer.GetText());
  }
  internal async Task<string> CopyItemAsync(string sourceItemId, string targetFolderId) {
   pd();

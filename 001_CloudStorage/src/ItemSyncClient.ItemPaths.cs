@@ -48,7 +48,7 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -70,7 +70,7 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -134,7 +134,7 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{
@@ -155,7 +155,7 @@ namespace CloudStorage {
 			pathBuilder = new TextBuffer2();
 			TextBuffer2 countBuffer = new TextBuffer2();
 
-			await SendBodyAsync(Path, "odata.count", countBuffer);
+			await ReadJoinedPathAsync(Path, "odata.count", countBuffer);
 
 			for (index = 0; index < countBuffer.ToLong(); ++index)
 			{

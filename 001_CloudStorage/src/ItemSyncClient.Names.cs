@@ -46,29 +46,29 @@ namespace CloudStorage {
     private void jy(string value, string message) { CheckNotEmpty(value, message); }
     private void Y(string id, int kind) { ValidateItemId(id, kind); }
     private ItemDetailWriter FindItem(string id) { return FindShareItem(id); }
-    private LinkOptionsData FindLink(string id) { return FindEntity(id); }
+    private LinkOptionsData FindLink(string id) { return FindShareLink(id); }
     private int py(string type) { return ParseItemType(type); }
     private string pB() { return GetTransferMode(); }
     private void L(ByteBuffer2 data, string file, TextBuffer2 hash) { ComputeMd5(data, file, hash); }
     /// <summary>SearchPageSize.</summary>
-    private int g() { return GetChunkSize(); }
-    private new void U(int value) { SetChunkSize(value); }
+    private int g() { return GetSearchPageSize(); }
+    private new void U(int value) { SetSearchPageSize(value); }
     private new void U(bool decrypt, long contentLength, bool startProgress) { BeginTransferCore(decrypt, contentLength, startProgress); }
     private Task a(ByteBuffer2 data, bool decrypt) { return StartUploadAsync(data, decrypt); }
     private void ce(TextBuffer2 body) { ReadBodyText(body); }
     private Task Gs(TextBuffer2 body) { return SendBodyAsync(body); }
-    private Task ExecuteCommandAsync(int operation) { return ProcessResponseAsync(operation); }
+    private Task ExecuteCommandAsync(int operation) { return RunCommandAsync(operation); }
     private Task pe() { return RunSyncAsync(); }
-    private Task SendBodyAsync(string path, string name, TextBuffer2 output) { return ReadCombinedAsync(path, name, output); }
+    private Task ReadJoinedPathAsync(string path, string name, TextBuffer2 output) { return ReadCombinedAsync(path, name, output); }
     /// <summary>True when the answer has a value at path followed by name.</summary>
     private Task<bool> t(string path, string name) { return TryReadAsync(path + name); }
 
     // The fields of one entry of an answer.
     private Task J(string path, ItemDetailWriter item) { return PrepareItemAsync(path, item); }
     private Task i(string path, ItemDetailWriter item) { return LoadItemPropertiesAsync(path, item); }
-    private Task n(string path, LinkOptionsData link) { return SaveEntityAsync(path, link); }
+    private Task n(string path, LinkOptionsData link) { return LoadLinkPropertiesAsync(path, link); }
     private Task f(string path, ContactFieldSink user) { return LoadContactPropertiesAsync(path, user); }
-    private Task a(string path, PermissionOptionsData permission) { return SaveSessionAsync(path, permission); }
+    private Task a(string path, PermissionOptionsData permission) { return LoadPermissionPropertiesAsync(path, permission); }
 
     // The entries of an answer, one reader a kind: each adds its entry to its list and raises its event.
     private Task pW(string path) { return AddItemAsync(path); }
@@ -77,7 +77,7 @@ namespace CloudStorage {
     private Task m(string path, bool notify) { return AddLinkAsync(path, notify); }
     private Task ProcessLinkAsync(string path, bool notify) { return AddLinkAsync(path, notify); }
     private Task pU(string path) { return AddUserAsync(path); }
-    private Task ProcessNotesAsync(string path) { return AddUserAsync(path); }
+    private Task ProcessUsersAsync(string path) { return AddUserAsync(path); }
     private Task pA(string path) { return AddPermissionAsync(path); }
     private Task ProcessEntitiesAsync(string path) { return AddPermissionAsync(path); }
 

@@ -11,7 +11,7 @@ namespace CloudStorage
 		/// Sends the request, then reads this operation's reply; operation numbers without a case
 		/// only send.
 		/// </summary>
-		public async Task ProcessResponseAsync(int operation) {
+		public async Task RunCommandAsync(int operation) {
 			TextBuffer2 urlBuffer=new TextBuffer2();
 			TextBuffer2 methodBuffer=new TextBuffer2();
 			// Runs only while baseUrl.W() is 0, and v(false) is awaited first when I() is false.
@@ -21,7 +21,7 @@ namespace CloudStorage
 				}
 				ics.Set(oauthHelper.M());
 				ics.UrlDecode();
-				StoreBaseValue(ics.GetText());
+				ApplyAuthorization(ics.GetText());
 			}
 			ResetBuffersForStatus(operation);
 			BuildUrl(operation,urlBuffer);
@@ -75,7 +75,7 @@ namespace CloudStorage
 					break;
 				case 19:
 					users.Clear();  
-					await ProcessNotesAsync("/json/");
+					await ProcessUsersAsync("/json/");
 					break;
 				case 20:
 					await ExchangeCodeAsync("/json/");

@@ -50,7 +50,7 @@ namespace CloudStorage
     /// </summary>
     /// <param name="itemId">The starting Id entry</param>
     /// <param name="link">The shared link item</param>
-    private async Task SaveEntityAsync(string itemId, LinkOptionsData link)
+    private async Task LoadLinkPropertiesAsync(string itemId, LinkOptionsData link)
     {
       if (await t(itemId, "Id"))
         link.SetId(GetResponseText());
@@ -92,7 +92,7 @@ namespace CloudStorage
     /// </summary>
     /// <param name="itemId">The starting Id entry</param>
     /// <param name="permission">The permission item</param>
-    private async Task SaveSessionAsync(string itemId, PermissionOptionsData permission)
+    private async Task LoadPermissionPropertiesAsync(string itemId, PermissionOptionsData permission)
     {
       TextBuffer2 idBuilder = new TextBuffer2();
       TextBuffer2 nameBuilder = new TextBuffer2();
@@ -124,7 +124,7 @@ namespace CloudStorage
 
       // Unlike the flags above, name and value below are always assigned, whatever this call put
       // into idBuilder.
-      await SendBodyAsync(itemId, "Id", idBuilder);
+      await ReadJoinedPathAsync(itemId, "Id", idBuilder);
 
       nameBuilder.Set(idBuilder.GetText());
       valueBuilder.Set(idBuilder.GetText());

@@ -243,20 +243,20 @@ namespace CloudStorage
 		{
 			resumeUrl.Set(aa);
 		}
-		public int GetRetryCount()
+		public int GetSearchSkip()
 		{
 			// Backed by searchSkip, which ResetState sets back to 0.
 			return searchSkip;
 		}
-		public void SetRetryCount(int aa)
+		public void SetSearchSkip(int aa)
 		{
 			searchSkip = aa;
 		}
-		public int GetChunkSize()
+		public int GetSearchPageSize()
 		{
 			return maxResults;
 		}
-		public void SetChunkSize(int aa)
+		public void SetSearchPageSize(int aa)
 		{
 			// -1 is the only value below 1 that is accepted, and it is also the value ResetState
 			// restores. So 0 or -5 throws error 202, while -1 and 1 are both stored.
@@ -291,7 +291,7 @@ namespace CloudStorage
 				}
 				break;
 			case 12:
-				if (FindEntity(aa) != null)
+				if (FindShareLink(aa) != null)
 				{
 					return;
 				}
@@ -324,7 +324,7 @@ namespace CloudStorage
 			}
 			return null;
 		}
-		private LinkOptionsData FindEntity(string aa)
+		private LinkOptionsData FindShareLink(string aa)
 		{
 			if (GetLength(aa) == 0)
 			{
