@@ -202,7 +202,7 @@ namespace CloudStorage {
           this.session.sessionEndpointsStatus.Clear();
           this.session.retryAfter.Clear();
           this.session.description.Clear();
-          this.session.pendingBuilder.Clear();
+          this.session.uploadTempFile.Clear();
           this.session.clientCreatedTime.Clear();
           this.session.clientModifiedTime.Clear();
           this.session.sessionExpiresAt.Clear();
@@ -521,9 +521,9 @@ namespace CloudStorage {
               }
             } else if(this.query.Matches("UploadTempFile")) {
               if(this.query.IsQuery()) {
-                result = this.session.pendingBuilder.GetText();
+                result = this.session.uploadTempFile.GetText();
               } else {
-                this.session.pendingBuilder.Set(this.query.GetValue());
+                this.session.uploadTempFile.Set(this.query.GetValue());
                 result = "";
               }
             } else if(this.query.Matches("VersionId")) {

@@ -21,7 +21,7 @@ namespace CloudStorage {
 
 		private TransferState dca { get { return pageMetadata; } }
 		private TextBuffer2 uploadSessionUrl { get { return sessionEndpointsStatus; } }
-		private TextBuffer2 tempFilePath { get { return pendingBuilder; } }
+		private TextBuffer2 tempFilePath { get { return uploadTempFile; } }
 		private TextBuffer2 itemIds { get { return metadataUpdateOrder; } }
 		private readonly TextBuffer2 tempBuilder2 = new TextBuffer2();
 		private ByteBuffer2 transferStream { get { return thumbnailBytes; } }

@@ -573,7 +573,7 @@ namespace CloudStorage
         TextBuffer2 fieldList = new TextBuffer2();
 
         IFileResource listener = null;
-        TextBuffer2 pendingBuilder = new TextBuffer2();
+        TextBuffer2 uploadTempFile = new TextBuffer2();
 
         TransferState pageMetadata = new TransferState();
         ObjectList2 metadataItems = new ObjectList2();
