@@ -302,7 +302,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
       int partIndex;
       
       // Earlier work is waited for before the file id is checked.
-      await WaitForCompletionAsync();
+      await RunEnsureAuthorizedAsync();
 
       W(fileId, "MultipartFileId must be specified when calling this method.", true);
 
@@ -358,7 +358,7 @@ internal partial class B2Api : ClientBase, IUploadSource, ICertificateHolder, IC
     public async Task CancelLargeFileAsync(string fileId)
     {
       global::CloudStorage.TextBuffer2 request;
-      await WaitForCompletionAsync();
+      await RunEnsureAuthorizedAsync();
 
       W(fileId, "MultipartFileId must be specified when calling this method.", true);
 

@@ -956,7 +956,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class GetFileIdState : IAsyncStateMachine {
+		private sealed class UploadFileState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder<string> Builder;
 			public B2Api Owner;
@@ -971,7 +971,7 @@ namespace CloudStorage {
 						awaiter = Owner.UploadFileAsync(BucketId, FileName).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							GetFileIdState machine = this;
+							UploadFileState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}
@@ -1095,7 +1095,7 @@ namespace CloudStorage {
 			}
 		}
 
-		private sealed class SetRangeState : IAsyncStateMachine {
+		private sealed class DownloadFileState : IAsyncStateMachine {
 			public int State;
 			public AsyncTaskMethodBuilder Builder;
 			public B2Api Owner;
@@ -1109,7 +1109,7 @@ namespace CloudStorage {
 						awaiter = Owner.DownloadFileAsync(BucketId, FileName).GetAwaiter();
 						if (!awaiter.IsCompleted) {
 							State = 0;
-							SetRangeState machine = this;
+							DownloadFileState machine = this;
 							Builder.AwaitUnsafeOnCompleted(ref awaiter, ref machine);
 							return;
 						}

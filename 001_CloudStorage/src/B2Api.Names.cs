@@ -80,11 +80,11 @@ namespace CloudStorage {
 
 		// Requests and their parts.
 		/// <summary>Every call first waits for the account to be authorized.</summary>
-		private Task pd() { return WaitForCompletionAsync(); }
-		private Task CheckValid() { return WaitForCompletionAsync(); }
+		private Task pd() { return RunEnsureAuthorizedAsync(); }
+		private Task CheckValid() { return RunEnsureAuthorizedAsync(); }
 		/// <summary>Authorize: b2_authorize_account with the application key.</summary>
-		private Task pW() { return DeleteBucketAsync(); }
-		public new Task AuthorizeAccountAsync() { return DeleteBucketAsync(); }
+		private Task pW() { return RunAuthorizeAsync(); }
+		public new Task AuthorizeAccountAsync() { return RunAuthorizeAsync(); }
 		private void jy(string value, string message) { CheckNotEmpty(value, message); }
 		private void W(string value, string message, bool invalidConfig) { ThrowIfEmpty(value, message, invalidConfig); }
 		private void W(string operation, TextBuffer2 url) { BuildApiUrl(operation, url); }
@@ -95,7 +95,7 @@ namespace CloudStorage {
 		private void jI(string name, int value) { AddHeaderInt(name, value); }
 		private void r(bool condition, string name, int value) { AddHeaderIfInt(condition, name, value); }
 		private void a(string value, string separator, StringList2 values) { ParseValues(value, separator, values); }
-		private Task a(string url, string authorization) { return ValidateUploadAsync(url, authorization); }
+		private Task a(string url, string authorization) { return RunDownloadFileAsync(url, authorization); }
 		private int x(string method, int defaultMethod) { return ParseHttpMethod(method, defaultMethod); }
 		private new void eh() { ResetRequestState(); }
 		/// <summary>Ends a request: its headers and parameters are dropped.</summary>
@@ -125,12 +125,12 @@ namespace CloudStorage {
 			return Task.FromResult(0);
 		}
 
-		private Task g(string name, bool force) { return RetryRequestAsync(name, force); }
-		private new Task j(string fileId, UploadEvents file) { return WriteChunkAsync(fileId, file); }
+		private Task g(string name, bool force) { return RunWriteFileInfoAsync(name, force); }
+		private new Task j(string fileId, UploadEvents file) { return RunRequestFileInfoAsync(fileId, file); }
 		private new void j(string path, string fileName, string fileId, ObjectList2 entries) { AddMetadataList(path, fileName, fileId, entries); }
 		private Task R(string bucketId, string fileName, StringList2 fileIds) { return ReadResponseAsync(bucketId, fileName, fileIds); }
 		private Task Q(bool includeBucketInfo, bool collectBucketInfo) { return SetUploadFlagsAsync(includeBucketInfo, collectBucketInfo); }
-		private Task L(int listMode, string bucketId) { return SendPartAsync(listMode, bucketId); }
+		private Task L(int listMode, string bucketId) { return RunListFileNamesAsync(listMode, bucketId); }
 		private Task p(string fileId, int maxPartCount, bool fireEvents, ObjectList2 parts, TextBuffer2 startPartNumber) {
 			return ProcessPartAsync(fileId, maxPartCount, fireEvents, parts, startPartNumber);
 		}

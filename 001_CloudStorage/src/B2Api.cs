@@ -336,7 +336,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task GetBucketAsync(String id) {
+	public System.Threading.Tasks.Task RunCancelLargeFileAsync(String id) {
 		CancelLargeFileStateMachine machine = new CancelLargeFileStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -345,7 +345,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task ListFileNamesAsync(String name, String value) {
+	public System.Threading.Tasks.Task RunAddFileEntryAsync(String name, String value) {
 		AddFileEntryStateMachine machine = new AddFileEntryStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -355,7 +355,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task ListFileVersionsAsync(String primaryValue, String secondaryValue) {
+	public System.Threading.Tasks.Task RunAddRequestHeaderAsync(String primaryValue, String secondaryValue) {
 		SendWithHeadersStateMachine machine = new SendWithHeadersStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -365,7 +365,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task DeleteBucketAsync() {
+	public System.Threading.Tasks.Task RunAuthorizeAsync() {
 		AuthorizeAccountStateMachine2 machine = new AuthorizeAccountStateMachine2();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -373,7 +373,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task CreateBucketAsync(String id) {
+	public System.Threading.Tasks.Task RunFinishLargeFileAsync(String id) {
 		FinishLargeFileStateMachine machine = new FinishLargeFileStateMachine();
 		machine.builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.owner = this;
@@ -382,7 +382,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.builder.Start(ref machine);
 		return machine.builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> StartLargeFileAsync(String sourceFileId, String destinationBucketId, String name) {
+	public System.Threading.Tasks.Task<string> RunCopyFileAsync(String sourceFileId, String destinationBucketId, String name) {
 		CopyFileStateMachine machine = new CopyFileStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -393,7 +393,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadPartAsync(String sourceFileId, String multipartFileId, int partNumber) {
+	public System.Threading.Tasks.Task RunCopyPartAsync(String sourceFileId, String multipartFileId, int partNumber) {
 		CopyPartStateMachine machine = new CopyPartStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -404,7 +404,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> UploadFileAsync(String keyName, String capabilities, String bucket, String allowedPrefix, long validDurationInSeconds) {
+	public System.Threading.Tasks.Task<string> RunCreateKeyAsync(String keyName, String capabilities, String bucket, String allowedPrefix, long validDurationInSeconds) {
 		CreateKeyStateMachine machine = new CreateKeyStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -417,7 +417,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetUploadUrlAsync(String name, String type) {
+	public System.Threading.Tasks.Task<string> RunCreateBucketAsync(String name, String type) {
 		CreateBucketStateMachine machine = new CreateBucketStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -427,7 +427,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task DeleteFileAsync(String keyId) {
+	public System.Threading.Tasks.Task RunDeleteKeyAsync(String keyId) {
 		DeleteKeyOperation machine = new DeleteKeyOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -436,7 +436,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task HideFileAsync(String id) {
+	public System.Threading.Tasks.Task RunDeleteBucketAsync(String id) {
 		DeleteBucketOperation machine = new DeleteBucketOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -445,7 +445,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task GetFileInfoAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task RunDeleteAllFileVersionsAsync(String bucket, String name) {
 		DeleteAllFileVersionsOperation machine = new DeleteAllFileVersionsOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -455,7 +455,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task CopyFileAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task RunDownloadFileByNameAsync(String bucket, String name) {
 		DownloadFileByNameOperation machine = new DownloadFileByNameOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -465,7 +465,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ListPartsAsync(String id) {
+	public System.Threading.Tasks.Task RunDownloadFileByIdAsync(String id) {
 		DownloadFileByIdOperation machine = new DownloadFileByIdOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -474,7 +474,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetDownloadUrlAsync(String allowedBucketId, String allowedPrefix, int validityDuration) {
+	public System.Threading.Tasks.Task<string> RunGetDownloadAuthorizationAsync(String allowedBucketId, String allowedPrefix, int validityDuration) {
 		GetDownloadAuthorizationOperation machine = new GetDownloadAuthorizationOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -485,7 +485,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task DownloadByNameAsync(String id) {
+	public System.Threading.Tasks.Task RunGetFileInfoAsync(String id) {
 		GetFileInfoOperation machine = new GetFileInfoOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -494,7 +494,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> GetAuthTokenAsync(String bucket, String name) {
+	public System.Threading.Tasks.Task<string> RunHideFileAsync(String bucket, String name) {
 		HideFileOperation machine = new HideFileOperation();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -504,7 +504,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UpdateBucketAsync() {
+	public System.Threading.Tasks.Task RunListBucketsAsync() {
 		ListBucketsState machine = new ListBucketsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -548,7 +548,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task UploadChunkAsync(String methodName, String operation, String authToken) {
+	public System.Threading.Tasks.Task RunSendRequestAsync(String methodName, String operation, String authToken) {
 		SendRequestState machine = new SendRequestState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -559,7 +559,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> ComputeSha1Async(String bucket, String name) {
+	public System.Threading.Tasks.Task<string> RunStartLargeFileAsync(String bucket, String name) {
 		StartLargeFileState machine = new StartLargeFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Client = this;
@@ -569,7 +569,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task StreamUploadAsync(String id, String type, bool includeBucketInfo) {
+	public System.Threading.Tasks.Task RunUpdateBucketAsync(String id, String type, bool includeBucketInfo) {
 		UpdateBucketState machine = new UpdateBucketState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;
@@ -580,8 +580,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task<string> ResolveUrlAsync(String bucket, String name) {
-		GetFileIdState machine = new GetFileIdState();
+	public System.Threading.Tasks.Task<string> RunUploadFileAsync(String bucket, String name) {
+		UploadFileState machine = new UploadFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<string>.Create();
 		machine.Owner = this;
 		machine.BucketId = bucket;
@@ -590,7 +590,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	public System.Threading.Tasks.Task ReadPartAsync(String id, int partNumber) {
+	public System.Threading.Tasks.Task RunUploadPartAsync(String id, int partNumber) {
 		UploadPartState2 machine = new UploadPartState2();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -600,7 +600,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task RetryRequestAsync(String name, bool forceSend) {
+	private System.Threading.Tasks.Task RunWriteFileInfoAsync(String name, bool forceSend) {
 		SendFileInfoState machine = new SendFileInfoState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -610,7 +610,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task WaitForCompletionAsync() {
+	private System.Threading.Tasks.Task RunEnsureAuthorizedAsync() {
 		WaitForAuthState machine = new WaitForAuthState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -629,8 +629,8 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		url.Append('/');
 		url.Append(operation);
 	}
-	private System.Threading.Tasks.Task ValidateUploadAsync(String bucket, String name) {
-		SetRangeState machine = new SetRangeState();
+	private System.Threading.Tasks.Task RunDownloadFileAsync(String bucket, String name) {
+		DownloadFileState machine = new DownloadFileState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
 		machine.BucketId = bucket;
@@ -643,7 +643,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	/// Returns Task&lt;bool&gt;, unlike the other private entries, which return Task or
 	/// Task&lt;string&gt;.
 	/// </summary>
-	protected internal System.Threading.Tasks.Task<bool> TryAuthorizeAsync(string id, string name) {
+	protected internal System.Threading.Tasks.Task<bool> RunFileExistsAsync(string id, string name) {
 		FileExistsState machine = new FileExistsState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder<bool>.Create();
 		machine.Owner = this;
@@ -660,7 +660,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 	private void ComputeHashInto(String filePath, ByteBuffer2 data, TextBuffer2 result) {
 		ComputeFileHash("sha1", filePath, data, bufferedData, false, false, result);
 	}
-	private System.Threading.Tasks.Task WriteChunkAsync(String id, UploadEvents requestBody) {
+	private System.Threading.Tasks.Task RunRequestFileInfoAsync(String id, UploadEvents requestBody) {
 		GetFileInfoState machine = new GetFileInfoState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -670,7 +670,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task SendPartAsync(int listMode, String bucket) {
+	private System.Threading.Tasks.Task RunListFileNamesAsync(int listMode, String bucket) {
 		ListFileNamesState machine = new ListFileNamesState();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Owner = this;
@@ -712,7 +712,7 @@ ClientBase, IUploadSource, ICertificateHolder, ICloudClient {
 		machine.Builder.Start(ref machine);
 		return machine.Builder.Task;
 	}
-	private System.Threading.Tasks.Task CloseStreamAsync() {
+	private System.Threading.Tasks.Task RunListKeysAsync() {
 		ListKeysStateMachine machine = new ListKeysStateMachine();
 		machine.Builder = System.Runtime.CompilerServices.AsyncTaskMethodBuilder.Create();
 		machine.Client = this;

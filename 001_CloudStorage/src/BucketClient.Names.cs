@@ -10,9 +10,9 @@ namespace CloudStorage {
 	/// </summary>
 	internal sealed partial class BucketClient {
 		private ObjectList2 l() { return GetBuckets(); }
-		private Task pV() { return UpdateBucketAsync(); }
-		private Task r(string bucketId, string fileName) { return GetFileInfoAsync(bucketId, fileName); }
-		private new Task p(string bucketName, string fileName) { return CopyFileAsync(bucketName, fileName); }
+		private Task pV() { return RunListBucketsAsync(); }
+		private Task r(string bucketId, string fileName) { return RunDeleteAllFileVersionsAsync(bucketId, fileName); }
+		private new Task p(string bucketName, string fileName) { return RunDownloadFileByNameAsync(bucketName, fileName); }
 		private new void e(string value) { delimiter.Set(value); }
 		private new void g(string value) { prefix.Set(value); }
 		private new void U(string value) { nameCursor.Set(value); }
@@ -21,11 +21,11 @@ namespace CloudStorage {
 		private ObjectList2 K() { return GetFiles(); }
 		private Task pA(string bucketId) { return GetPartUploadUrlAsync(bucketId); }
 		private Task pI(string bucketId) { return SendRequestAsync(bucketId); }
-		private new Task<string> t(string bucketName, string bucketType) { return GetUploadUrlAsync(bucketName, bucketType); }
-		private Task<string> H(string bucketId, string fileName) { return ResolveUrlAsync(bucketId, fileName); }
-		private Task pq(string fileId) { return GetBucketAsync(fileId); }
+		private new Task<string> t(string bucketName, string bucketType) { return RunCreateBucketAsync(bucketName, bucketType); }
+		private Task<string> H(string bucketId, string fileName) { return RunUploadFileAsync(bucketId, fileName); }
+		private Task pq(string fileId) { return RunCancelLargeFileAsync(fileId); }
 		private Task pe(string fileId) { return DeleteFileVersion(fileId); }
-		private Task pO(string bucketId) { return HideFileAsync(bucketId); }
-		private Task<bool> F(string bucketName, string fileName) { return TryAuthorizeAsync(bucketName, fileName); }
+		private Task pO(string bucketId) { return RunDeleteBucketAsync(bucketId); }
+		private Task<bool> F(string bucketName, string fileName) { return RunFileExistsAsync(bucketName, fileName); }
 	}
 }
